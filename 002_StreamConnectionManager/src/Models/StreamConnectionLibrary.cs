@@ -1,0 +1,10 @@
+namespace StreamConnectionManager.Models;
+
+/// <summary>
+/// Selects which WebSocket client library stream connections are made through.
+/// </summary>
+public enum StreamConnectionLibrary
+{
+    WebSocket4Net,
+    NativeDotNet
+}

@@ -1,0 +1,20 @@
+namespace GateIOVendor.Request_Logic;
+
+/// <summary>
+/// 단일주문에 대한 파라메터
+/// </summary>
+interface IGateIOLimitParam
+{
+	string Id { get; set; }
+
+	double? Price { get; set; }
+
+	double Amount { get; set; }
+
+	/// <summary>
+	/// Only a getter, so the symbol type cannot be changed through this interface.
+	/// </summary>
+	GateIOVendor.API.GateIOInstrumentType SymbolType { get; }
+
+	string InstrumentId { get; }
+}

@@ -1,0 +1,50 @@
+namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Misc
+{
+    using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
+    using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Misc.AlertMonitorSettingsConverters;
+    using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Misc.AlertMonitorSettingsConverters.Vanilla;
+
+
+    public class AlertMonitorFactory
+    {
+        private static AlertMonitorFactory instance;
+
+        /// <summary>
+        /// The instance is created lazily on first access; the null-coalescing assignment is not
+        /// synchronized, so two threads racing here may each build one.
+        /// </summary>
+        public static AlertMonitorFactory Instance => AlertMonitorFactory.instance ??= new AlertMonitorFactory();
+
+        /// <summary>
+        /// Returns null for any alert kind other than Price, Symbol or Account, so callers must
+        /// check the result.
+        /// </summary>
+        public IAlertMonitorSettingsConverter CreateConverter(AlertMonitorType alertMonitorType)
+        {
+            return alertMonitorType switch
+            {
+                AlertMonitorType.Price => new PriceAlertMonitorSettingsConverter(),
+                AlertMonitorType.Symbol => new SymbolAlertMonitorSettingsConverter(),
+                AlertMonitorType.Account => new AccountAlertMonitorSettingsConverter(),
+                _ => null,
+            };
+        }
+
+        /// <summary>
+        /// Unlike CreateConverter, unknown kinds fall back to a default parameters factory, so this
+        /// never returns from a null factory; args are passed through unchanged.
+        /// </summary>
+        public AlertMonitorParameters CreateDefaultAlertMonitorParameters(AlertMonitorType alertMonitorType, object args)
+        {
+            AlertMonitorParametersFactory alertMonitorParametersFactory = alertMonitorType switch
+            {
+                AlertMonitorType.Price => new PriceAlertMonitorParametersFactory(args),
+                AlertMonitorType.Symbol => new SymbolAlertMonitorParametersFactory(args),
+                AlertMonitorType.Account => new AccountAlertMonitorParametersFactory(args),
+                _ => new DefaultAlertMonitorParametersFactory(args),
+            };
+
+            return alertMonitorParametersFactory.CreateParameters();
+        }
+    }
+}

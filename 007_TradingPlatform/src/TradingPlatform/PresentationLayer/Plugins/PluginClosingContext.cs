@@ -1,0 +1,27 @@
+namespace TradingPlatform.PresentationLayer.Plugins
+{
+    /// <summary>
+    /// Determines the context of the plugin closing.
+    /// </summary>
+    public enum PluginClosingContext
+    {
+        /// <summary>
+        /// Unknown is 0 and is the default context for IPlugin.Close and INativeWindow.Close when
+        /// the caller does not give one.
+        /// </summary>
+        Unknown,
+        /// <summary>
+        /// Closing was performed by user.
+        /// </summary>
+        User,
+        /// <summary>
+        /// Closing was performed by closing workspace.
+        /// </summary>
+        CloseWorkspace,
+        /// <summary>
+        /// Closing was performed by closing app.
+        /// </summary>
+        CloseApplication
+    }
+
+}

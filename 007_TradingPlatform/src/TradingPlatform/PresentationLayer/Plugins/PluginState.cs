@@ -1,0 +1,33 @@
+namespace TradingPlatform.PresentationLayer.Plugins
+{
+    /// <summary>
+    /// Defines plugin's current state. Read carefully before using.
+    /// </summary>
+    public enum PluginState
+    {
+        /// <summary>
+        /// Internal. Do not use.
+        /// </summary>
+        None,
+        /// <summary>
+        /// Internal. Do not use.
+        /// </summary>
+        Constructor = 10,
+        /// <summary>
+        /// Internal. Do not use.
+        /// </summary>
+        WindowCreated = 20,
+        /// <summary>
+        /// Internal. Do not use.
+        /// </summary>
+        Initialized = 30,
+        /// <summary>
+        /// Internal. Do not use.
+        /// </summary>
+        SettingsApplied = 40,
+        /// <summary>
+        /// Internal. Do not use.
+        /// </summary>
+        Populated = 50,
+    }
+}

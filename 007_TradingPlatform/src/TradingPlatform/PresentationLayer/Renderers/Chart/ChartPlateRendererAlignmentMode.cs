@@ -1,0 +1,11 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// Vertical is 0 and is what an unset field holds.
+    /// </summary>
+    public enum ChartPlateRendererAlignmentMode
+    {
+        Vertical,
+        Horizontal
+    }
+}

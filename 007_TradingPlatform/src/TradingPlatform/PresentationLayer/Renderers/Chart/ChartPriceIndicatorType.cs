@@ -1,0 +1,14 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// None sits in the middle with value 2; ScaleMarker, value 0, is the default.
+    /// </summary>
+    public enum ChartPriceIndicatorType
+    {
+        ScaleMarker,
+        ScaleMarkerWithLine,
+        None,
+        ScaleMarkerWithLineToCur,
+    }
+
+}

@@ -1,0 +1,80 @@
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
+using TradingPlatform.PresentationLayer.Renderers.Chart.TPO;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.View
+{
+    /// <summary>
+    /// Asks the chart to toggle its time and sales panel; the checked state comes from the chart's
+    /// status request.
+    /// </summary>
+    public class ShowTimeAndSalesChartCommand : IChartCommand, IUndoRedo, ICheckable
+    {
+        private Chart chart;
+
+        public ShowTimeAndSalesChartCommand(Chart chart)
+        {
+            this.chart = chart;
+        }
+
+        #region IChartCommand Members
+
+        public bool IsActive => chart?.CallShowTimeSalesStatusRequested() ?? false;
+
+        /// <summary>
+        /// Hidden on DOM surface and TPO charts, though Enabled stays true there.
+        /// </summary>
+        public bool Visible => chart != null && !(chart is DomSurfaceChart) && !(chart is TPOChart);
+
+        public bool Enabled => chart != null;
+
+        public string VisualName => "Show time and sales";
+
+        /// <summary>
+        /// Undo and redo call this again, so the chart's handler must act as a toggle for history
+        /// to reverse correctly.
+        /// </summary>
+        public void Execute()
+        {
+            chart.CallShowTimeSalesRequested();
+        }
+
+        #endregion IChartCommand Members
+
+        #region IUndoRedo Members
+
+        /// <summary>
+        /// False once the chart is disposed or marked as going to dispose.
+        /// </summary>
+        public bool CanUndo()
+        {
+            return chart != null && !chart.GoingToDispose;
+        }
+
+        public void Undo()
+        {
+            Execute();
+        }
+
+        public bool CanRedo()
+        {
+            return chart != null && !chart.GoingToDispose;
+        }
+
+        public void Redo()
+        {
+            Execute();
+        }
+
+        #endregion IUndoRedo Members
+
+        #region IDisposable Members
+
+        public void Dispose()
+        {
+            this.chart = null;
+        }
+
+        #endregion IDisposable Members
+    }
+}

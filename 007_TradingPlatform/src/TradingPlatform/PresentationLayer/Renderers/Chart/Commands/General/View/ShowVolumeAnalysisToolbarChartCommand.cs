@@ -1,0 +1,73 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.View
+{
+    /// <summary>
+    /// Asks the chart to toggle its volume analysis toolbar; the checked state comes from the
+    /// chart's status request.
+    /// </summary>
+    public class ShowVolumeAnalysisToolbarChartCommand : IChartCommand, IUndoRedo, ICheckable
+    {
+        private Chart chart;
+
+        public ShowVolumeAnalysisToolbarChartCommand(Chart chart)
+        {
+            this.chart = chart;
+        }
+
+        #region IChartCommand Members
+
+        public bool IsActive => chart?.CallShowVATollbarStatusRequested() ?? false;
+
+        public bool Visible => chart != null;
+
+        public bool Enabled => chart != null;
+
+        public string VisualName => "Show volume analysis toolbar";
+
+        /// <summary>
+        /// Undo and redo call this again, so the chart's handler must act as a toggle for history
+        /// to reverse correctly.
+        /// </summary>
+        public void Execute()
+        {
+            chart.CallShowVAToolbarRequested();
+        }
+
+        #endregion IChartCommand Members
+
+        #region IUndoRedo Members
+
+        /// <summary>
+        /// False once the chart is disposed or marked as going to dispose.
+        /// </summary>
+        public bool CanUndo()
+        {
+            return chart != null && !chart.GoingToDispose;
+        }
+
+        public void Undo()
+        {
+            Execute();
+        }
+
+        public bool CanRedo()
+        {
+            return chart != null && !chart.GoingToDispose;
+        }
+
+        public void Redo()
+        {
+            Execute();
+        }
+
+        #endregion IUndoRedo Members
+
+        #region IDisposable Members
+
+        public void Dispose()
+        {
+            this.chart = null;
+        }
+
+        #endregion IDisposable Members
+    }
+}

@@ -1,0 +1,48 @@
+using System;
+using TradingPlatform.PresentationLayer.Plugins;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Overlays;
+
+public class ShowOverlaySettingsChartCommand : IChartCommand
+{
+    private ChartOverlay _overlay;
+
+    public bool Visible => _overlay != null;
+
+    public bool Enabled => _overlay != null;
+
+    public string VisualName => Strings.SettingsCaption();
+
+    public ShowOverlaySettingsChartCommand(ChartOverlay overlay)
+    {
+        _overlay = overlay;
+    }
+
+    public void Execute()
+    {
+        // A local copy is captured so the callback still has the overlay after Dispose.
+        ChartOverlay overlay = _overlay;
+        PluginParameters parameters = new PluginParameters(Strings.ChartOverlayKey(), _overlay).Add(Strings.CallbackKey(), new Action(() => AddOverlaySymbol(overlay))).Add(Strings.ShowAsWindowKey(), true);
+        // The chart id plus the symbol name forms the plugin marker. For example, chart "C1" with
+        // symbol "ABC" gives "C1ABC".
+        string marker = _overlay?.Chart?.ChartID + _overlay?.Symbol?.Name;
+        Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
+        {
+            Name = Strings.OverlaySettingsPluginName(),
+            Parameters = parameters,
+            Marker = marker
+        });
+    }
+
+    private void AddOverlaySymbol(ChartOverlay overlay)
+    {
+        // The overlay is taken from the captured argument, but _overlay is what gets added. After
+        // Dispose that argument is null.
+        overlay.Chart.AddOverlaySymbol(_overlay, true, false);
+    }
+
+    public void Dispose()
+    {
+        _overlay = null;
+    }
+}

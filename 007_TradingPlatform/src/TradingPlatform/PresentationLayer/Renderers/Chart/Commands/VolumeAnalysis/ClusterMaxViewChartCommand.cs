@@ -1,0 +1,33 @@
+using System.Reflection;
+using TradingPlatform.PresentationLayer.Commands.Base;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnalysis
+{
+    [Obfuscation(Exclude = true)]
+    public class ClusterMaxViewChartCommand : IChartCommand, ICheckable
+    {
+        private TradingPlatform.PresentationLayer.Renderers.Chart.Chart chart;
+
+        /// <summary>
+        /// Inverted: the item reads as checked while the chart is not in max view.
+        /// </summary>
+        public bool IsActive => !chart.IsClusterMaxView();
+
+        public ClusterMaxViewChartCommand(TradingPlatform.PresentationLayer.Renderers.Chart.Chart chart)
+        {
+            this.chart = chart;
+        }
+
+        public bool Visible => chart != null;
+        public bool Enabled => true;
+
+        public string VisualName => ChartStrings.ClusterMaxView();
+
+        public void Execute()
+        {
+            chart.ClusterMaxViewSwitch();
+        }
+
+        public void Dispose() => chart = null;
+    }
+}

@@ -1,0 +1,11 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
+{
+    /// <summary>
+    /// Auto is 0, so an unset size mode behaves as Auto.
+    /// </summary>
+    public enum Level2OrderFlowSizeMode
+    {
+        Auto,
+        Custom
+    }
+}

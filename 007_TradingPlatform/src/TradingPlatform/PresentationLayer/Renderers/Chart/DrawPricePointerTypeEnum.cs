@@ -1,0 +1,17 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// BidAsk is 0; LowPriority is last at 4.
+    /// </summary>
+    public enum DrawPricePointerTypeEnum
+    {
+        BidAsk, 
+
+        Indicator, 
+
+        Overlay,
+        VisualTrading,
+
+        LowPriority
+    }
+}

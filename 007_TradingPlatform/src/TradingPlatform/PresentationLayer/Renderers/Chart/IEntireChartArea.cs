@@ -1,0 +1,10 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// Read-only flag.
+    /// </summary>
+    public interface IEntireChartArea
+    {
+        bool IsEntireChartArea { get; }
+    }
+}

@@ -1,0 +1,11 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// SelectedQuantity is 0 and the default.
+    /// </summary>
+    public enum MoneyValueMetricMode
+    {
+        SelectedQuantity,
+        OneLotQuantity,
+    }
+}

@@ -1,0 +1,12 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// Normal is 0 and the default.
+    /// </summary>
+    public enum RelationSettingLineType
+    {
+        Normal,
+        OneTickLast,
+        BidAsk,
+    }
+}

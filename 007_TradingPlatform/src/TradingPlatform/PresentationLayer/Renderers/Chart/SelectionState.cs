@@ -1,0 +1,12 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// None is 0, so a default state is neither hovered nor selected.
+    /// </summary>
+    public enum SelectionState
+    {
+        None, 
+        Hovered, 
+        Selected
+    }
+}

@@ -1,0 +1,11 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// Right is 0 and the default.
+    /// </summary>
+    public enum TradingToolBaseStylePriceLineType
+    {
+        Right,
+        LeftRight
+    }
+}

@@ -1,0 +1,14 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>
+    /// None is 0; OffsetWithOverlay is 2.
+    /// </summary>
+    public enum TradingToolsGroupingMode
+    {
+        None,
+        
+        Offset,
+        
+        OffsetWithOverlay
+    }
+}

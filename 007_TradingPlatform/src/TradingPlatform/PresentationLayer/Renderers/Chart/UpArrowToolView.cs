@@ -1,0 +1,33 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    using System.Drawing;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Chart;
+
+    public class UpArrowToolView : SymbolNoteToolView
+    {
+
+        public override string Title
+        {
+            get
+            {
+                return g.qf.냋넍();
+            }
+        }
+
+        public UpArrowToolView(DataCacheTool dcTool) : base(dcTool)
+        {
+        }
+
+        internal override PointF 냬()
+        {
+            // Centres the symbol horizontally and places it just below the anchor, offset by a
+            // tenth of its height.
+            return new PointF
+            {
+                X = base.screenPoints[0][0] - (float)base.SymbolSize.Width / 2.0f,
+                Y = base.screenPoints[0][1] + (float)base.SymbolSize.Height / 10.0f
+            };
+        }
+    }
+}

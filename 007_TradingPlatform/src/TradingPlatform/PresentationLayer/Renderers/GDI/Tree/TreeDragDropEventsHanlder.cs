@@ -1,0 +1,7 @@
+namespace TradingPlatform.PresentationLayer.Renderers.GDI.Tree
+{
+    /// <summary>
+    /// Follows the sender-and-arguments pattern of .NET event handlers.
+    /// </summary>
+    public delegate void TreeDragDropEventsHanlder(object sender, TreeDragDropEvents e);
+}

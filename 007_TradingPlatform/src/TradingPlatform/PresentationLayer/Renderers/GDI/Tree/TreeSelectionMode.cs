@@ -1,0 +1,10 @@
+namespace TradingPlatform.PresentationLayer.Renderers.GDI.Tree
+{
+    /// <summary>
+    /// One is 0, so single selection is the default.
+    /// </summary>
+    public enum TreeSelectionMode
+    {
+        One, Multi
+    }
+}

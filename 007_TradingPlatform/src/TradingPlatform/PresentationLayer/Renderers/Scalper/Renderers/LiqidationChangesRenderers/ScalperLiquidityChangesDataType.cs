@@ -1,0 +1,17 @@
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationChangesRenderers
+{
+    /// <summary>
+    /// Controls types of data that is used to calculate liquidity changes
+    /// </summary>
+    public enum ScalperLiquidityChangesDataType
+    {
+        /// <summary>
+        /// Which book side feeds the liquidity changes calculation; BidAsk uses both sides.
+        /// </summary>
+        BidAsk,
+        Bid,
+        Ask    
+    }
+}

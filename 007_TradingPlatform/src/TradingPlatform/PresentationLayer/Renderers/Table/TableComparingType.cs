@@ -1,0 +1,29 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Table
+{
+    /// <summary>
+    /// Определяет тип сравнения значений таблицы.
+    /// </summary>
+    public enum TableComparingType
+    {
+        /// <summary>
+        /// Строковое значение.
+        /// </summary>
+        String,
+        /// <summary>
+        /// Целочисленное значение.
+        /// </summary>
+        Int,
+        /// <summary>
+        /// Вещественное значение.
+        /// </summary>
+        Double,
+        /// <summary>
+        /// Длинное числовое значение.
+        /// </summary>
+        Long,
+        /// <summary>
+        /// Дата и время.
+        /// </summary>
+        DateTime
+    }
+}

@@ -1,0 +1,33 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Table
+{
+    /// <summary>
+    /// Цвет кнопки информации о редактировании плагина.
+    /// </summary>
+    public enum TableEditingInfoButtonColor
+    {
+        /// <summary>
+        /// Стандартный.
+        /// </summary>
+        Default,
+        /// <summary>
+        /// Покупка.
+        /// </summary>
+        Buy,
+        /// <summary>
+        /// Продажа.
+        /// </summary>
+        Sell,
+        /// <summary>
+        /// Внимание.
+        /// </summary>
+        Warning,
+        /// <summary>
+        /// Информация.
+        /// </summary>
+        Info,
+        /// <summary>
+        /// Опасность.
+        /// </summary>
+        Danger
+    }
+}

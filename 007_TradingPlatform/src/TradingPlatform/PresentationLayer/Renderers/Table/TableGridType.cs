@@ -1,0 +1,25 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Table
+{
+    /// <summary>
+    /// Перечень возможных линий в сетке таблицы.
+    /// </summary>
+    public enum TableGridType
+    {
+        /// <summary>
+        /// Вертикальные линии.
+        /// </summary>
+        Vertical,
+        /// <summary>
+        /// Горизонтальные линии.
+        /// </summary>
+        Horizontal,
+        /// <summary>
+        /// Все линии.
+        /// </summary>
+        All,
+        /// <summary>
+        /// Линии отсутствуют.
+        /// </summary>
+        None
+    }
+}

@@ -1,0 +1,17 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Table
+{
+    /// <summary>
+    /// Изменяемый элемент в колонке.
+    /// </summary>
+    public enum TableResizeColumnType
+    {
+        /// <summary>
+        /// Заголовок.
+        /// </summary>
+        Header,
+        /// <summary>
+        /// Сетка.
+        /// </summary>
+        Grid
+    }
+}

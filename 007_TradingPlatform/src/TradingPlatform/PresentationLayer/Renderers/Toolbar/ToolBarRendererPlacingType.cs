@@ -1,0 +1,7 @@
+namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
+{
+    /// <summary>
+    /// Layout direction of the toolbar items.
+    /// </summary>
+    public enum ToolBarRendererPlacingType { Horisontal, Vertical }
+}

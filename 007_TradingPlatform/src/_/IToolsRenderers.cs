@@ -1,0 +1,147 @@
+using System;
+using TradingPlatform.BusinessLayer;
+
+namespace 냣
+{
+    internal class 냣낯 : 냣냎
+    {
+        protected override string LabelText => g.qf.냡냅();
+
+        public 냣낯(냣냶 a)
+            : base(a)
+        {
+        }
+
+        protected override string 낿(너.너낳 a)
+        {
+            var p1 = a.MouseDownPosition;
+            var p2 = a.CurrentMousePosition;
+            // Y is negated because screen Y grows downward, so an upward drag gives a positive
+            // angle. Atan yields -90 to 90, so left and right drags of the same slope match, and a
+            // vertical drag divides by zero and gives ±90. From (100,200) to (200,100) the ratio
+            // is 1, so 45.
+            var angle = Math.Atan((double)-(p1.Y - p2.Y) / (p1.X - p2.X)) * 180 / Math.PI;
+            return $"{(int)Math.Round(angle)}{g.qf.냡낞()}";
+        }
+    }
+
+    internal class 냣낪 : 냣냎
+    {
+        protected override string LabelText => g.qf.냡낮();
+
+        public 냣낪(냣냶 a)
+            : base(a)
+        {
+        }
+
+        protected override string 낿(너.너낳 a)
+        {
+            // Both ends are inclusive: bars 10 to 14 count 5.
+            return (a.Bars.Max - a.Bars.Min + 1).ToString();
+        }
+    }
+}
+
+namespace 냤
+{
+    internal class 냤냾 : 냤낟
+    {
+        protected override string LabelText => g.qf.날낤();
+        protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.BuyVolume;
+
+        public 냤냾(냣.냣냶 a)
+            : base(a)
+        {
+        }
+
+        protected override double? 낿(VolumeAnalysisData a)
+        {
+            return a?.Total?.BuyVolume;
+        }
+    }
+
+    internal class 냤낖 : 냤낟
+    {
+        protected override string LabelText => g.qf.냎낾();
+        protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.Delta;
+
+        public 냤낖(냣.냣냶 a)
+            : base(a)
+        {
+        }
+
+        protected override double? 낿(VolumeAnalysisData a)
+        {
+            return a?.Total?.Delta;
+        }
+    }
+
+    internal class 냤냖 : 넎.넎냺
+    {
+        protected override string LabelText => g.qf.냎낻();
+
+        public 냤냖(냣.냣냶 a)
+            : base(a)
+        {
+        }
+
+        protected override string 낿(너.너낳 a)
+        {
+            // Null hides the row when no bars are found. A failed history check shows its error
+            // text instead of a number.
+            if (!((냣.냣낱)this).낿(a, out var detectedBars))
+                return null;
+
+            if (!낿(a.Series.CashItem.historicalData, out var error))
+                return error;
+
+            double volumeSum = 0;
+            double deltaSum = 0;
+            for (var i = detectedBars.From; i <= detectedBars.To; i++)
+            {
+                var ha = a.Series.CashItem.historicalData[i, SeekOriginHistory.Begin];
+                if (ha.VolumeAnalysisData?.Total == null)
+                    continue;
+
+                volumeSum += ha.VolumeAnalysisData.Total.Volume;
+                deltaSum += ha.VolumeAnalysisData.Total.Delta;
+            }
+
+            // Zero total volume yields 0 instead of dividing. A delta of 300 over a volume of 1200
+            // prints 25.
+            var result = volumeSum != 0 ? deltaSum / volumeSum * 100 : 0;
+            return result.ToString(g.qf.낭낥());
+        }
+    }
+
+    internal class 냤냄 : 넎.넎냺
+    {
+        protected override string LabelText => g.qf.냎냱();
+
+        public 냤냄(냣.냣냶 a)
+            : base(a)
+        {
+        }
+
+        protected override string 낿(너.너낳 a)
+        {
+            if (!((냣.냣낱)this).낿(a, out var detectedBars))
+                return null;
+
+            if (!낿(a.Series.CashItem.historicalData, out var error))
+                return error;
+
+            double deltaTradesSum = 0;
+            for (var i = detectedBars.From; i <= detectedBars.To; i++)
+            {
+                var ha = a.Series.CashItem.historicalData[i, SeekOriginHistory.Begin];
+                if (ha.VolumeAnalysisData?.Total == null)
+                    continue;
+
+                deltaTradesSum += ha.VolumeAnalysisData.Total.DeltaTrades;
+            }
+
+            return deltaTradesSum.ToString(g.qf.낭낥());
+        }
+    }
+}

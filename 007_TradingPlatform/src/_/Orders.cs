@@ -1,0 +1,491 @@
+namespace 냤
+{
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
+    using TradingPlatform.PresentationLayer.Plugins;
+    using TradingPlatform.PresentationLayer.Renderers.Scalper;
+    using 난;
+    using 너;
+    using 넎;
+    using 냣;
+    using System;
+    using System.Collections.Generic;
+    using System.Threading.Tasks;
+
+    /// <summary>
+    /// Chart tool for one working order. Price, side, drag, cancel and SL/TP availability all come
+    /// from the wrapped order, and every action goes through a confirmation before anything is
+    /// sent.
+    /// </summary>
+    internal class 냤냀 : 넎.넎넃
+    {
+        public TradingPlatform.BusinessLayer.IOrder 낒낻냝;
+        protected TradingPlatform.BusinessLayer.OrderRequestParameters 낒낻냜;
+        private readonly bool isMoveAllowedByRules;
+
+        public override string Id => this.낒낻냝.Id;
+
+        public virtual double OrderQty => this.낒낻냝.RemainingQuantity;
+
+        public override double ValidPrice
+        {
+            get
+            {
+                // Stop, stop-limit and trailing-stop orders sit on the chart at their trigger
+                // price; every other behaviour uses the limit price.
+                double result;
+                switch (this.낒낻냝.OrderType.Behavior)
+                {
+                    case OrderTypeBehavior.Stop:
+                    case OrderTypeBehavior.StopLimit:
+                    case OrderTypeBehavior.TrailingStop:
+                        result = this.낒낻냝.TriggerPrice;
+                        break;
+                    default:
+                        result = this.낒낻냝.Price;
+                        break;
+                }
+                return result;
+            }
+        }
+
+        internal override TradingPlatform.BusinessLayer.Side? ToolSide => this.낒낻냝.Side;
+
+        protected override IEnumerable<TextComponent> ToolInfoText
+        {
+            get
+            {
+                var result = new List<TextComponent>
+                {
+                    new TextComponent
+                    {
+                        Text = this.낒넎냒.낒냩남.낿(this.낒낻냝.OrderTypeId),
+                        PositionIndex = 0u,
+                        ShowPriority = 2u
+                    }
+                };
+                // This null check comes after the order type text has already dereferenced the
+                // order, so it cannot stop a null order from failing on the line above.
+                if (this.낒낻냝 == null)
+                {
+                    return result;
+                }
+                result.Add(new TextComponent
+                {
+                    Text = this.낒낻냝.Symbol.FormatQuantity(this.OrderQty, TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)),
+                    PositionIndex = 1u,
+                    ShowPriority = 4u,
+                    Separator = true
+                });
+                // Queue place is shown only for limit orders and only while a queue calculator is
+                // attached; both the label and the quantity share one vertical level.
+                if (this.낒넎냒.PositionInQueueCalculator != null && this.낒낻냝.OrderType.Behavior == OrderTypeBehavior.Limit)
+                {
+                    int verticalLevel = this.낒넎냒.PositionInQueueDisplayingType == 난.난냩.낒냭냿 ? 1 : 0;
+                    result.Add(new TextComponent
+                    {
+                        Text = this.낒넎냒.낒냩남.Queue ?? g.qf.냐(),
+                        PositionIndex = 2u,
+                        ShowPriority = 1u,
+                        VerticalLevel = verticalLevel
+                    });
+                    result.Add(new TextComponent
+                    {
+                        Text = this.낒낻냝.Symbol.FormatQuantity(this.낒넎냒.PositionInQueueCalculator.낿(this), TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)) ?? g.qf.냐(),
+                        PositionIndex = 3u,
+                        ShowPriority = 3u,
+                        VerticalLevel = verticalLevel,
+                        Separator = true
+                    });
+                }
+                return result;
+            }
+        }
+
+        public 냤냀(TradingPlatform.BusinessLayer.IOrder order, 냤냹 owner)
+            : base(owner)
+        {
+            this.낒낻냝 = order;
+            this.OnThemeChanged();
+            // Move permission from the rules manager is checked once, here, for account, symbol
+            // and order type together. Both rule checks must return Allowed; a rule change after
+            // construction is not picked up.
+            this.isMoveAllowedByRules = this.낒낻냝 != null && TradingPlatform.BusinessLayer.Core.Instance.RulesManager.IsAllowed(g.qf.낤넌(), this.낒낻냝.Account, this.낒낻냝.Symbol, this.낒낻냝.OrderType).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed && TradingPlatform.BusinessLayer.Core.Instance.RulesManager.IsAllowed(g.qf.낤낰(), this.낒낻냝.Account, this.낒낻냝.Symbol, this.낒낻냝.OrderType).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
+        }
+
+        public override bool AllowDrag
+        {
+            get
+            {
+                // Dragging is blocked while a modify or cancel for this order is still waiting, so
+                // a second request cannot be stacked on the first.
+                if (this.PendingModify)
+                {
+                    return false;
+                }
+                if (!this.낒넎냒.IsMouseTraidingOn)
+                {
+                    return false;
+                }
+                if (!this.isMoveAllowedByRules)
+                {
+                    return false;
+                }
+                return TradingPlatform.BusinessLayer.TradingOperations.IsAllowed(TradingPlatform.BusinessLayer.TradingOperation.After_MoveOrder, new TradingPlatform.BusinessLayer.TradingOperationParameters
+                {
+                    Order = this.낒낻냝
+                }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
+            }
+        }
+
+        public override bool AllowClose
+        {
+            get
+            {
+                if (!this.낒넎냒.IsMouseTraidingOn)
+                {
+                    return false;
+                }
+                return TradingPlatform.BusinessLayer.TradingOperations.IsAllowed(TradingPlatform.BusinessLayer.TradingOperation.After_CancelOrder, new TradingPlatform.BusinessLayer.TradingOperationParameters
+                {
+                    Order = this.낒낻냝
+                }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
+            }
+        }
+
+        /// <summary>
+        /// Attaching a new take-profit also needs the owner's new-SL/TP switch on, on top of mouse
+        /// trading and the platform check.
+        /// </summary>
+        protected override bool AllowTP
+        {
+            get
+            {
+                if (this.PendingModify)
+                {
+                    return false;
+                }
+                if (!this.낒넎냒.IsMouseTraidingOn)
+                {
+                    return false;
+                }
+                if (!this.낒넎냒.AllowNewSLTP)
+                {
+                    return false;
+                }
+                return TradingPlatform.BusinessLayer.TradingOperations.IsOrderTpAllowed(new TradingPlatform.BusinessLayer.TradingOperationParameters
+                {
+                    Order = this.낒낻냝
+                }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
+            }
+        }
+
+        protected override bool AllowSL
+        {
+            get
+            {
+                if (this.PendingModify)
+                {
+                    return false;
+                }
+                if (!this.낒넎냒.IsMouseTraidingOn)
+                {
+                    return false;
+                }
+                if (!this.낒넎냒.AllowNewSLTP)
+                {
+                    return false;
+                }
+                return TradingPlatform.BusinessLayer.TradingOperations.IsOrderSlAllowed(new TradingPlatform.BusinessLayer.TradingOperationParameters
+                {
+                    Order = this.낒낻냝
+                }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
+            }
+        }
+
+        protected override bool AlreadyHasTp => this.낒낻냝.TakeProfit != null;
+
+        protected override bool AlreadyHasSl => this.낒낻냝.StopLoss != null;
+
+        public override 난.난냏 낿(난.난냏 other)
+        {
+            // Merging two order tools with the same Id returns the other one instead of grouping
+            // an order with itself. A position merged with an order makes a mixed group.
+            if (other is 냤냀)
+            {
+                if (this.Id == other.Id)
+                {
+                    return other;
+                }
+                var orderGroup = new global::너.너냘(this.낒넎냒);
+                ((난.난냏)orderGroup).낿(other);
+                ((난.난냏)orderGroup).낿(this);
+                orderGroup.OnThemeChanged();
+                return orderGroup;
+            }
+            if (other is 냤냞)
+            {
+                var mixedGroup = new 냣.냣넆(this.낒넎냒);
+                mixedGroup.낿(other);
+                mixedGroup.낿(this);
+                return mixedGroup;
+            }
+            return base.낿(other);
+        }
+
+        public override void 낒()
+        {
+            TradingPlatform.BusinessLayer.Symbol symbol;
+            TradingPlatform.BusinessLayer.ModifyOrderRequestParameters modifyOrderParams;
+            // Fake tools only mirror a linked tool and never send a modify of their own.
+            if (this.Fake)
+            {
+                return;
+            }
+            var draggedPrice = this.CurrentDraggedPrice;
+            // A NaN dragged price means the drag was dropped without a target. The tool and its
+            // children snap back to their current prices and nothing is sent.
+            if (double.IsNaN(draggedPrice))
+            {
+                this.낒넎냒.낿(this.ValidPrice, this);
+                foreach (난.난냏 child in this.낒넎냔)
+                {
+                    child.CurrentDraggedPrice = double.NaN;
+                    ((냣.냣냨)child).낒();
+                }
+                return;
+            }
+            // From here until the confirm action clears it, PendingModify keeps further drags and
+            // SL/TP edits disabled.
+            this.PendingModify = true;
+            this.낒넎냒.낿(draggedPrice, this);
+            foreach (난.난냏 child in this.낒넎냔)
+            {
+                (this.낒넎냒.낒냩난 ?? this.낒넎냒).낿(child.CurrentDraggedPrice, child);
+            }
+            Action confirmAction = () =>
+            {
+                // Reads the request stored below. If the order type is missing, the tool is not
+                // reset and PendingModify stays set.
+                if (this.낒낻냜.OrderType == null)
+                {
+                    return;
+                }
+                // After a cancelled confirmation or a finished modify, the tool is put back at its
+                // valid price. That is the order's price once the modify has gone through.
+                if (double.IsNaN(draggedPrice) || this.낒넎냒.낒(draggedPrice, this))
+                {
+                    this.낒넎냒.낿(this.ValidPrice, this);
+                    this.PendingModify = false;
+                }
+                this.CurrentDraggedPrice = double.NaN;
+                foreach (난.난냏 child in this.낒넎냔)
+                {
+                    (this.낒넎냒.낒냩난 ?? this.낒넎냒).낒(child.CurrentDraggedPrice, child);
+                    child.CurrentDraggedPrice = double.NaN;
+                    child.ParentDraggedPrice = double.NaN;
+                    ((냣.냣냨)child).낒();
+                }
+            };
+            Action confirmoptAction = null;
+            // Runs on a worker thread and resets the visuals only on Success. On a failed modify,
+            // PendingModify stays true.
+            Action doAction = () =>
+            {
+                if (TradingPlatform.BusinessLayer.Core.Instance.ModifyOrder(this.낒낻냜 as TradingPlatform.BusinessLayer.ModifyOrderRequestParameters).Status == TradingPlatform.BusinessLayer.TradingOperationResultStatus.Success)
+                {
+                    confirmAction();
+                }
+            };
+            TradingPlatform.PresentationLayer.Plugins.MessageBoxCallback confirmCallback = result =>
+            {
+                if (result == TradingPlatform.PresentationLayer.Plugins.MessageBoxResult.Yes)
+                {
+                    // The send action is made once and reused, so answering Yes again starts the
+                    // same delegate.
+                    Task.Factory.StartNew(confirmoptAction ?? (confirmoptAction = doAction));
+                    return;
+                }
+                confirmAction();
+            };
+            var previousPrice = 0.0;
+            symbol = this.낒낻냝.Symbol;
+            modifyOrderParams = new TradingPlatform.BusinessLayer.ModifyOrderRequestParameters(this.낒낻냝)
+            {
+                SendingSource = this.낒넎냒.SourceTitle
+            };
+            switch (this.낒낻냝.OrderType.Behavior)
+            {
+                case TradingPlatform.BusinessLayer.OrderTypeBehavior.Stop:
+                    modifyOrderParams.TriggerPrice = draggedPrice;
+                    previousPrice = this.낒낻냝.TriggerPrice;
+                    break;
+                case TradingPlatform.BusinessLayer.OrderTypeBehavior.TrailingStop:
+                    modifyOrderParams.TriggerPrice = draggedPrice;
+                    // The trail offset is counted in ticks from the current ask for buys and up to
+                    // the current bid for sells, because the trigger is moved to the dragged
+                    // price.
+                    modifyOrderParams.TrailOffset = (this.낒낻냝.Side == TradingPlatform.BusinessLayer.Side.Buy) ? (symbol.CalculateTicks(symbol.Ask, draggedPrice)) : (symbol.CalculateTicks(draggedPrice, symbol.Bid));
+                    previousPrice = this.낒낻냝.TriggerPrice;
+                    break;
+                case TradingPlatform.BusinessLayer.OrderTypeBehavior.StopLimit:
+                    {
+                        // The gap from the limit to the trigger is kept. Example: trigger 100,
+                        // limit 101, dragged to 105 gives trigger 105 and limit 106.
+                        var range = modifyOrderParams.Price - modifyOrderParams.TriggerPrice;
+                        modifyOrderParams.TriggerPrice = draggedPrice;
+                        modifyOrderParams.Price = draggedPrice + range;
+                        previousPrice = this.낒낻냝.TriggerPrice;
+                        break;
+                    }
+                default:
+                    modifyOrderParams.Price = draggedPrice;
+                    previousPrice = this.낒낻냝.Price;
+                    break;
+            }
+
+            // Absolute take-profit and stop-loss are shifted by the same number of ticks the order
+            // moved, so their distance from the entry stays the same. Example: order moved 100→102
+            // (20 ticks of 0.1), TP 110 becomes 112. Offset-based SL/TP are left as they are,
+            // since they follow the order already.
+            if (this.낒낻냝.TakeProfit != null && this.낒낻냝.TakeProfit.PriceMeasurement == TradingPlatform.BusinessLayer.PriceMeasurement.Absolute)
+            {
+                var newPriceDistanceInTicks = symbol.CalculateTicks(previousPrice, draggedPrice);
+                var newTakeProfitPrice = symbol.CalculatePrice(this.낒낻냝.TakeProfit.Price, newPriceDistanceInTicks);
+                modifyOrderParams.TakeProfit = TradingPlatform.BusinessLayer.SlTpHolder.CreateTP(newTakeProfitPrice, TradingPlatform.BusinessLayer.PriceMeasurement.Absolute);
+            }
+
+            if (this.낒낻냝.StopLoss != null && this.낒낻냝.StopLoss.PriceMeasurement == TradingPlatform.BusinessLayer.PriceMeasurement.Absolute)
+            {
+                var newPriceDistanceInTicks = symbol.CalculateTicks(previousPrice, draggedPrice);
+                var newStopLossPrice = symbol.CalculatePrice(this.낒낻냝.StopLoss.Price, newPriceDistanceInTicks);
+                modifyOrderParams.StopLoss = TradingPlatform.BusinessLayer.SlTpHolder.CreateSL(newStopLossPrice, TradingPlatform.BusinessLayer.PriceMeasurement.Absolute);
+            }
+
+            // Stored in a field so the confirmation text and the send action both read this same
+            // request.
+            this.낒낻냜 = modifyOrderParams;
+            var notificator = TradingPlatform.PresentationLayer.Plugins.Application.Instance.Notifications;
+            String confirmMessage = this.냭();
+            TradingPlatform.PresentationLayer.Plugins.MessageBoxCallback callback = confirmCallback;
+            TradingPlatform.PresentationLayer.Plugins.NotificatorExtensions.ShowConfirmation(notificator, confirmMessage, callback, g.qf.낤냎());
+        }
+
+        protected string 냭() => this.낒낻냜.OrderType?.GetConfirmMessage(this.낒낻냜, new FormatSettings
+        {
+            DisplayQuantityInLots = TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냜.Symbol.SymbolType)
+        });
+
+        public override void 낿()
+        {
+            if (!this.AllowClose)
+            {
+                return;
+            }
+            // Set before the dialog is shown so the tool cannot be dragged while a cancel is
+            // pending. A No answer clears it.
+            this.PendingModify = true;
+            var cancelMessage = this.낒낻냝.OrderType.GetCancelConfirmMessage(new TradingPlatform.BusinessLayer.CancelOrderRequestParameters
+            {
+                Order = this.낒낻냝
+            }, new FormatSettings
+            {
+                DisplayQuantityInLots = TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)
+            });
+            var notificator = TradingPlatform.PresentationLayer.Plugins.Application.Instance.Notifications;
+            string confirmMessage = cancelMessage;
+            TradingPlatform.PresentationLayer.Plugins.MessageBoxCallback callback = this.OnCancelConfirmation;
+            string confirmCaption = g.qf.낒냂();
+            TradingPlatform.PresentationLayer.Plugins.NotificatorExtensions.ShowConfirmation(notificator, confirmMessage, callback, confirmCaption);
+        }
+
+        public override void 냎()
+        {
+            var command = new ApplicationCommandOpenPlugin
+            {
+                Name = g.qf.낤냡(),
+                Parameters = new PluginParameters(g.qf.낽(), this.낒낻냝),
+                Marker = g.qf.낤낙() + this.낒낻냝.Id
+            };
+            TradingPlatform.PresentationLayer.Plugins.Application.Instance.SendCommand(command);
+        }
+
+        protected override 난.난냏 낰()
+        {
+            // With no linked owner, the SL tool attaches straight to this order. With one, a fake
+            // tool on this owner mirrors a real tool on the linked owner, which is the one that
+            // refers back to this order.
+            if (this.낒넎냒.낒냩난 == null)
+            {
+                return new 냤냨(null, this.낒낻냝, this.낒넎냒)
+                {
+                    낒넎넃 =
+                    {
+                        this
+                    }
+                };
+            }
+            var linkedTool = new 냤냨(null, this.낒낻냝, this.낒넎냒.낒냩난);
+            var fakeTool = new 냤냨(null, this.낒낻냝, this.낒넎냒)
+            {
+                Fake = true
+            };
+            fakeTool.낒넎넃.Add(linkedTool);
+            fakeTool.낒넎냔.Add(linkedTool);
+            linkedTool.낒넎넃.Add(this);
+            return fakeTool;
+        }
+
+        protected override 난.난냏 냯()
+        {
+            if (this.낒넎냒.낒냩난 == null)
+            {
+                return new 냤낳(null, this.낒낻냝, this.낒넎냒)
+                {
+                    낒넎넃 =
+                    {
+                        this
+                    }
+                };
+            }
+            var linkedTool = new 냤낳(null, this.낒낻냝, this.낒넎냒.낒냩난);
+            var fakeTool = new 냤낳(null, this.낒낻냝, this.낒넎냒)
+            {
+                Fake = true
+            };
+            fakeTool.낒넎넃.Add(linkedTool);
+            fakeTool.낒넎냔.Add(linkedTool);
+            linkedTool.낒넎넃.Add(this);
+            return fakeTool;
+        }
+
+        /// <summary>
+        /// NaN when there is no owner or no queue calculator.
+        /// </summary>
+        public double 너() => !(this.낒넎냒 is { PositionInQueueCalculator: not null }) ? (double.NaN) : (this.낒넎냒.PositionInQueueCalculator.낿(this));
+
+        private void OnCancelConfirmation(TradingPlatform.PresentationLayer.Plugins.MessageBoxResult result)
+        {
+            if (result != TradingPlatform.PresentationLayer.Plugins.MessageBoxResult.Yes)
+            {
+                this.PendingModify = false;
+            }
+            else
+            {
+                // Cancel is sent off the UI thread. PendingModify is not cleared here.
+                Task.Factory.StartNew(this.SendCancelOrder);
+            }
+        }
+
+        private TradingPlatform.BusinessLayer.TradingOperationResult SendCancelOrder()
+        {
+            var core = TradingPlatform.BusinessLayer.Core.Instance;
+            var param = new TradingPlatform.BusinessLayer.CancelOrderRequestParameters
+            {
+                Order = this.낒낻냝
+            };
+            param.SendingSource = g.qf.냋넄();
+            return core.CancelOrder(param);
+        }
+    }
+}

@@ -1,0 +1,175 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
+using TradingPlatform.BusinessLayer;
+using 넎;
+using 냤;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.ObjectView;
+using TradingPlatform.PresentationLayer.Renderers.Scalper;
+using 너;
+using 난;
+
+namespace 너
+{
+    /// <summary>
+    /// Groups several order markers at one price: it totals their quantity, shows the best queue
+    /// position and cancels them together.
+    /// </summary>
+    internal sealed class 너냘 : 넎.넎냔<냤.냤냀>
+    {
+        /// <summary>
+        /// Closing is allowed only when every child allows it.
+        /// </summary>
+        public override bool AllowClose => !낒넑냯.Any(a => !a.AllowClose);
+
+        /// <summary>
+        /// Drag is checked only on the children from 낭(), that is, those whose own 낒넎냔 collection
+        /// is empty.
+        /// </summary>
+        public override bool AllowDrag => 낭().All(a => a.AllowDrag);
+
+        protected override IEnumerable<TextComponent> ToolInfoText
+        {
+            get
+            {
+                var components = new List<TextComponent>
+                {
+                    new TextComponent
+                    {
+                        Text = 낒넎냒.낒냩남.Qty,
+                        PositionIndex = 0,
+                        ShowPriority = 2
+                    },
+
+                    new TextComponent
+                    {
+                        Text = 낒넎냒.Symbol.FormatQuantity(낒넑냯?.Sum(a=>a.OrderQty) ?? double.NaN, Application.Instance.NeedDisplayQuantityInLots(낒넎냒.Symbol.SymbolType), false),
+                        PositionIndex = 1,
+                        ShowPriority = 4,
+                        Separator = true
+                    }
+                    };
+
+                // Stays at MaxValue when no limit order has a queue volume, and then the queue
+                // labels are left out.
+                var minQueueVolume = double.MaxValue;
+                foreach (var tool in 낒넑냯)
+                {
+                    if (tool == null)
+                        continue;
+
+                    var orderTool = tool;
+
+                    // Only limit orders have a queue position. Tools of type 냤.냤냃 are skipped.
+                    if (tool is 냤.냤냃 || orderTool.낒낻냝.OrderType.Behavior != OrderTypeBehavior.Limit)
+                        continue;
+
+                    var queueVolume = orderTool.너();
+
+                    if(queueVolume.IsNanOrDefault())
+                        continue;
+
+                    minQueueVolume = Math.Min(queueVolume, minQueueVolume);
+                }
+
+                if (minQueueVolume != double.MaxValue)
+                {
+                    // Shows the smallest queue volume, meaning the order nearest the front of the
+                    // queue.
+                    var verticalLevel = 낒넎냒.PositionInQueueDisplayingType == 난냩.낒냭냿 ? 1 : 0;
+                    components.Add(new TextComponent
+                    {
+                        Text = 낒넎냒.낒냩남.Queue ?? g.qf.냐(),
+                        PositionIndex = 2,
+                        ShowPriority = 1,
+                        VerticalLevel = verticalLevel,
+                    });
+                    components.Add(new TextComponent
+                    {
+                        Text = 낒넎냒.Symbol.FormatQuantity(minQueueVolume, Application.Instance.NeedDisplayQuantityInLots(낒넎냒.Symbol.SymbolType), false) ?? g.qf.냐(),
+                        PositionIndex = 2,
+                        ShowPriority = 3,
+                        VerticalLevel = verticalLevel,
+                        Separator = true
+                    });
+                }
+
+                return components;
+            }
+        }
+
+        /// <summary>
+        /// Reads the dragged price from the first child, but writing it sets every child, so they
+        /// move together.
+        /// </summary>
+        public override double CurrentDraggedPrice
+        {
+            get => 낒넑냯.FirstOrDefault()?.CurrentDraggedPrice ?? double.NaN;
+            set
+            {
+                if (낒넑냯 == null)
+                    return;
+                foreach (var tool in 낒넑냯)
+                {
+                    tool.CurrentDraggedPrice = value;
+                }
+            }
+        }
+
+        public 너냘(냤.냤냹 context) : base(context)
+        {
+        }
+
+        public override void 낿()
+        {
+            // A single child cancels itself directly, with no group confirmation.
+            if (낒넑냯.Count == 1)
+            {
+                낒넑냯[0].낿();
+                return;
+            }
+            var orders = new List<IOrder>();
+            foreach (var tool in 낒넑냯)
+            {
+                // Children without an order cancel themselves at once; the rest are cancelled
+                // together after one confirmation.
+                if (tool.낒낻냝 is not null)
+                    orders.Add(tool.낒낻냝);
+                else
+                    tool.낿();
+            }
+            
+            ConfirmCancel(orders);
+        }
+
+        public override void 낒()
+        {
+            foreach (var tool in 낒넑냯)
+            {
+                tool.낒();
+            }
+        }
+
+        public IEnumerable<난냏> 낭() => 낒넑냯.Where(a => !a.낒넎냔.Any()).ToArray();
+
+        private void ConfirmCancel(List<IOrder> orders)
+        {
+            if(!AllowClose)
+                return;
+            Application.Instance.Notifications.ShowConfirmation(
+                g.qf.낒낷(),
+                a =>
+                {
+                    if (a == MessageBoxResult.Yes)
+                    {
+                        var ordersToCancel = 낒넎냒.낿(orders);
+                        // Cancellation runs on a background task so the confirmation callback does
+                        // not block the UI.
+                        Task.Factory.StartNew(() => Core.Instance.AdvancedTradingOperations.CancelOrders(ordersToCancel.ToArray(), g.qf.냯냄()));
+                    }
+                }, g.qf.낒냂());
+        }
+    }
+}

@@ -1,0 +1,277 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.LocalOrders;
+using TradingPlatform.PresentationLayer.Plugins;
+using 냤;
+
+namespace 난
+{
+	/// <summary>
+	/// Base for ladder markers. Each marker keeps two sets of linked markers; hover state spreads
+	/// through the first set.
+	/// </summary>
+	internal abstract class 난냏 : IThemeChanged, IDisposable
+	{
+		protected const string 낒넎냠 = "ConfirmOrderPlacement";
+
+		protected const string 낒넎낔 = "ConfirmOrderPositionModification";
+
+		protected const string 낒넎냩 = "ConfirmOrderCancellation";
+
+		private bool isHover;
+
+		private bool pendingModify;
+
+		protected SolidBrush 낒넎낫;
+
+		protected SolidBrush 낒넎넊;
+
+		protected SolidBrush 낒넎냃;
+
+		protected 냤냹 낒넎냒;
+
+		private double currentDraggedPrice;
+
+		private double parentDraggedPrice;
+
+		private bool fake;
+
+		public readonly ICollection<난냏> 낒넎넃;
+
+		public readonly ICollection<난냏> 낒넎냔;
+
+		protected Point 낒넎냦;
+
+		public Font 낒넎냳;
+
+		protected Font 낒넎넋;
+
+		protected StringFormat 낒넎냍;
+
+		internal abstract Side? ToolSide { get; }
+
+		public virtual string Id => null;
+
+		public virtual bool IsHover
+		{
+			get
+			{
+				return isHover;
+			}
+			set
+			{
+				// The equality check stops hover from bouncing forever between markers that list
+				// each other.
+				if (isHover != value)
+				{
+					isHover = value;
+					foreach (난냏 item in 낒넎넃)
+					{
+						item.IsHover = isHover;
+					}
+				}
+			}
+		}
+
+		public bool PendingModify
+		{
+			get
+			{
+				return pendingModify;
+			}
+			protected set
+			{
+				pendingModify = value;
+			}
+		}
+
+		public virtual bool AllowDrag => false;
+
+		public virtual bool AllowClose => true;
+
+		public virtual double CurrentDraggedPrice
+		{
+			get
+			{
+				return currentDraggedPrice;
+			}
+			set
+			{
+				currentDraggedPrice = value;
+			}
+		}
+
+		public double ParentDraggedPrice
+		{
+			get
+			{
+				return parentDraggedPrice;
+			}
+			internal set
+			{
+				parentDraggedPrice = value;
+			}
+		}
+
+		public bool Fake
+		{
+			get
+			{
+				return fake;
+			}
+			set
+			{
+				fake = value;
+			}
+		}
+
+		public virtual double ValidPrice => double.NaN;
+
+		public 난냏(냤냹 owner)
+		{
+			낒넎냒 = owner;
+			CurrentDraggedPrice = double.NaN;
+			ParentDraggedPrice = double.NaN;
+			낒넎넃 = new HashSet<난냏>();
+			낒넎냔 = new HashSet<난냏>();
+		}
+
+		protected virtual void 낿(Rectangle bounds)
+		{
+		}
+
+		public virtual void 낿(Graphics graphics, Rectangle bounds, 너.너낺 context)
+		{
+			this.낿(bounds);
+		}
+
+		public virtual void OnThemeChanged()
+		{
+			낒넎냳 = new Font(g.qf.낒넏(), 10f, GraphicsUnit.Pixel);
+			낒넎넋 = new Font(TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.IconsFont10.FontFamily, 16f, FontStyle.Regular, GraphicsUnit.Pixel);
+			낒넎냍 = new StringFormat
+			{
+				Alignment = StringAlignment.Near,
+				LineAlignment = StringAlignment.Center,
+				Trimming = StringTrimming.EllipsisCharacter,
+				FormatFlags = StringFormatFlags.NoWrap
+			};
+			// Only the side-coloured brush is built here; subclasses add their own brushes after
+			// calling this.
+			Color baseColor = ToolSide switch
+			{
+				Side.Buy => 낒넎냒.낒냩냄?.낒냶낹 ?? Color.Empty, 
+				Side.Sell => 낒넎냒.낒냩냋?.낒냶낹 ?? Color.Empty, 
+				_ => 낒넎냒.낒냩낟?.낒냶낹 ?? Color.Empty, 
+			};
+			낒넎냃 = new SolidBrush(baseColor);
+		}
+
+		public virtual 난냏 낿(난냏 tool)
+		{
+			return tool;
+		}
+
+		public virtual 난냏 낒(난냏 tool)
+		{
+			// Returns null when the other marker has the same id, meaning the two stand for the
+			// same thing.
+			if (tool.Id == Id)
+			{
+				return null;
+			}
+			return this;
+		}
+
+		/// <summary>
+		/// Builds the marker for a trading object. A Limit order under a position gets one marker
+		/// type and any other order gets another. An order that belongs to a position but has no
+		/// parent here gives null.
+		/// </summary>
+		public static 난냏 낿(ITradingObject tradingObject, ITradingObject parent, 냤냹 owner)
+		{
+			난냏 result = null;
+			if (tradingObject is Position)
+			{
+				result = new 냤냞(tradingObject as Position, owner);
+			}
+			else if (tradingObject is IOrder order)
+			{
+				if (parent is Position)
+				{
+					if (order.OrderType.Behavior == OrderTypeBehavior.Limit)
+					{
+						return new 냤낳(order, parent, owner, 0);
+					}
+					return new 냤냨(order, parent, owner, 0);
+				}
+				if (string.IsNullOrEmpty(order.PositionId))
+				{
+					result = (order is LocalOrder) ? new 냤넊(order, owner) : new 냤냀(order, owner);
+				}
+			}
+			return result;
+		}
+
+		public virtual void 낿()
+		{
+		}
+
+		public virtual void 냎()
+		{
+		}
+
+		public virtual 난냏 낿(Point point, int index)
+		{
+			return null;
+		}
+
+		public virtual bool 낿(Point point)
+		{
+			낒넎냦 = point;
+			return false;
+		}
+
+		public virtual 난냏 낿(Point point, Rectangle bounds)
+		{
+			if (!bounds.Contains(point))
+			{
+				return null;
+			}
+			return this;
+		}
+
+		public virtual bool 낒(Point point, Rectangle bounds)
+		{
+			return bounds.Contains(point);
+		}
+
+		public virtual bool 낿(double price)
+		{
+			return true;
+		}
+
+		/// <summary>
+		/// Removes this marker from the linked markers' sets so they no longer refer to it.
+		/// </summary>
+		public virtual void Dispose()
+		{
+			if (낒넎넃 != null)
+			{
+				foreach (난냏 item in 낒넎넃)
+				{
+					item.낒넎넃.Remove(this);
+				}
+			}
+			if (낒넎냔 != null)
+			{
+				foreach (난냏 item2 in 낒넎냔)
+				{
+					item2.낒넎냔.Remove(this);
+				}
+			}
+		}
+	}
+}

@@ -1,0 +1,47 @@
+using System;
+
+namespace 너
+{
+    /// <summary>
+    /// Event data for a column resize: the column being resized and the width it is taking. Both
+    /// values are fixed at construction.
+    /// </summary>
+    internal class 너낚 : EventArgs
+    {
+        private 냤.냤냼 column;
+
+        private int newWidth;
+
+        public 냤.냤냼 Column
+        {
+            get
+            {
+                return column;
+            }
+
+            private set
+            {
+                column = value;
+            }
+        }
+
+        public int NewWidth
+        {
+            get
+            {
+                return newWidth;
+            }
+
+            private set
+            {
+                newWidth = value;
+            }
+        }
+
+        public 너낚(냤.냤냼 ladderView, int newWidth)
+        {
+            Column = ladderView;
+            NewWidth = newWidth;
+        }
+    }
+}

@@ -1,0 +1,35 @@
+using KuCoinVendor.API.DerivativeExchange;
+using 납;
+
+namespace KuCoinVendor.API.DerivativeExchange
+{
+    /// <summary>
+    /// Product priced from an index, using its underlier's index tick size.
+    /// </summary>
+    internal abstract class DerivativeIndexPriceProduct : 납낿
+    {
+        private readonly 납낚 underlier;
+        internal 납낚 Underilier
+        {
+            get
+            {
+                return underlier;
+            }
+        }
+        /// <summary>
+        /// Null when the underlier has no index tick size.
+        /// </summary>
+        internal virtual double? TickSize
+        {
+            get
+            {
+                return this.Underilier.IndexPriceTickSize;
+            }
+        }
+
+        public DerivativeIndexPriceProduct(납낚 underlierProduct)
+        {
+            underlier = underlierProduct;
+        }
+    }
+}

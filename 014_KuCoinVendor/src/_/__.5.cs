@@ -1,0 +1,24 @@
+using Newtonsoft.Json;
+
+namespace 납;
+
+/// <summary>
+/// Response to placing an order; OrderId is only meaningful when IsSuccess is true.
+/// </summary>
+internal class 납낸 : 납낣
+{
+    private string orderId;
+
+    [JsonProperty("orderId")]
+    public string OrderId
+    {
+        get
+        {
+            return orderId;
+        }
+        set
+        {
+            orderId = value;
+        }
+    }
+}

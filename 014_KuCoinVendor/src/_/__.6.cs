@@ -1,0 +1,24 @@
+using Newtonsoft.Json;
+
+namespace 납;
+
+/// <summary>
+/// Response to a cancel request, listing the ids the server reports as cancelled.
+/// </summary>
+internal class 납낦 : 납낣
+{
+    private string[] orderIds;
+
+    [JsonProperty("cancelledOrderIds")]
+    public string[] OrderIds
+    {
+        get
+        {
+            return orderIds;
+        }
+        set
+        {
+            orderIds = value;
+        }
+    }
+}

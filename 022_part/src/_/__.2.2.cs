@@ -1,0 +1,126 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using Newtonsoft.Json;
+
+namespace 낙
+{
+	/// <summary>
+	/// Keeps the latest trade time per symbol and persists it as JSON so recently traded symbols
+	/// survive restarts.
+	/// </summary>
+	internal class 낙냊
+	{
+		public const string 낒넆낶 = "./../../../Temp/Binance/UserActivity";
+
+		private readonly string _filePath;
+
+		private readonly IDictionary<string, 낙냰> _tradeInfoBySymbol;
+
+		private readonly object _sync;
+
+		public event Action Changed;
+
+		public string[] LastTradesSymbols
+		{
+			get
+			{
+				lock (_sync)
+				{
+					// Most recently traded symbols come first.
+					return (from info in _tradeInfoBySymbol.Values
+						orderby info.LastTradeDate descending
+						select info.Symbol).ToArray();
+				}
+			}
+		}
+
+		public 낙냊(string name)
+		{
+			_filePath = a.co.낒냷() + name + a.co.낒냌();
+			_tradeInfoBySymbol = new Dictionary<string, 낙냰>();
+			_sync = new object();
+		}
+
+		public void 낿(string symbol, DateTime lastTradeDate)
+		{
+			낿(new 낙냰
+			{
+				Symbol = symbol,
+				LastTradeDate = lastTradeDate
+			});
+		}
+
+		public void 낿(낙냰 info)
+		{
+			lock (_sync)
+			{
+				낙냰 value;
+				// An older record never replaces a newer one for the same symbol; equal times do
+				// replace it.
+				if (_tradeInfoBySymbol.TryGetValue(info.Symbol, out value) && value.LastTradeDate > info.LastTradeDate)
+				{
+					return;
+				}
+				_tradeInfoBySymbol[info.Symbol] = info;
+			}
+			// Raised outside the lock so handlers can read this object without deadlocking.
+			OnChanged();
+		}
+
+		public void 낿()
+		{
+			if (string.IsNullOrEmpty(_filePath))
+			{
+				return;
+			}
+			if (!File.Exists(_filePath))
+			{
+				return;
+			}
+			낙넆 obj = JsonConvert.DeserializeObject<낙넆>(File.ReadAllText(_filePath));
+			if (obj == null)
+			{
+				return;
+			}
+			if (obj.LastTradeInfo != null)
+			{
+				lock (_sync)
+				{
+					foreach (낙냰 info in obj.LastTradeInfo)
+					{
+						// Loaded records overwrite entries by symbol regardless of date, and
+						// Changed is not raised.
+						_tradeInfoBySymbol[info.Symbol] = info;
+					}
+				}
+			}
+		}
+
+		public void 낒()
+		{
+			if (string.IsNullOrEmpty(_filePath))
+			{
+				return;
+			}
+			낙냰[] infos;
+			lock (_sync)
+			{
+				// The snapshot is taken under the lock so file writing happens without holding it.
+				infos = _tradeInfoBySymbol.Values.ToArray();
+			}
+			낙넆 data = new 낙넆
+			{
+				LastTradeInfo = infos
+			};
+			string contents = JsonConvert.SerializeObject(data);
+			File.WriteAllText(_filePath, contents);
+		}
+
+		private void OnChanged()
+		{
+			this.Changed?.Invoke();
+		}
+	}
+}

@@ -1,0 +1,85 @@
+using StreamConnectionManager.Abstractions;
+using System;
+using System.Threading;
+
+namespace 낙
+{
+    /// <summary>
+    /// Per-connection context that owns the shared cache, settings, logger and cancellation token.
+    /// </summary>
+    internal class 낙낱 : IDisposable
+    {
+        private string vendorName;
+        public string VendorName
+        {
+            get => vendorName;
+            set => vendorName = value;
+        }
+
+        private readonly 낙낪 cache;
+
+        public 낙낪 Cache { get => cache; }
+
+
+        /// <summary>
+        /// Init-only, so the connection settings are fixed once the context is built.
+        /// </summary>
+        private readonly 낙냃 connectionSettings;
+        public 낙냃 ConnectionSettings
+        {
+            get => connectionSettings;
+            init => connectionSettings = value;
+        }
+
+        private readonly 낙냳 settings;
+        public 낙냳 Settings
+        {
+            get => settings;
+            init => settings = value;
+        }
+
+
+        private 낙냊 userActivityObserver;
+        public 낙냊 UserActivityObserver
+        {
+            get => userActivityObserver;
+            set => userActivityObserver = value;
+        }
+
+        private CancellationToken connectionCancellation;
+        public CancellationToken ConnectionCancellation { get => connectionCancellation; set => connectionCancellation = value; }
+
+        private IDebugLogger logger;
+        public IDebugLogger Logger { get => logger; set => logger = value; }
+
+        /// <summary>
+        /// True only when rebate info is loaded and the user is both new and has a working rebate.
+        /// </summary>
+        public bool IsRebateWorking
+        {
+            get
+            {
+                var userInfo = Cache.RebatesInfo;
+                return userInfo != null && userInfo.IsNewUser && userInfo.IsRebateWorking;
+            }
+        }
+
+        public 낙낱(
+            Func<CancellationToken, BinanceAPI.Models.MarketData.BinanceTicker[]> tickerLoader,
+            Func<CancellationToken, BinanceAPI.Models.MarketData.BinanceSymbolPriceTicker[]> symbolPriceLoader)
+        {
+            // The cache is created here, so Cache is never null.
+            cache = new(tickerLoader, symbolPriceLoader);
+            Settings = new();
+        }
+
+        /// <summary>
+        /// Disposes the owned cache and, if set, the logger.
+        /// </summary>
+        public void Dispose()
+        {
+            Cache.Dispose();
+            Logger?.Dispose();
+        }
+    }
+}

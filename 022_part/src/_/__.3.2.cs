@@ -1,0 +1,78 @@
+using System.Collections.Generic;
+using BinanceAPI.Clients;
+using BinanceAPI.Clients.Abstractions;
+using BinanceAPI.Business;
+using BinanceVendor.Business;
+using StreamConnectionManager.Abstractions;
+using StreamConnectionManager.Business;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using BinanceAPI;
+
+namespace 낗
+{
+    /// <summary>
+    /// Connection builder for spot. Endpoints are fixed, and the only user settings read are the
+    /// connection type and the keys.
+    /// </summary>
+    class 낗낚 : 낗냴
+    {
+        override private protected string DefaultApiKey => a.co.냎냹();
+
+        public 낗낚(IList<SettingItem> settings) : base(settings)
+        {
+        }
+
+        public override 낙.낙냛 낿()
+        {
+            // This replaces the base endpoint setup instead of extending it. Test and
+            // portfolio-margin endpoints are never chosen here.
+            this.낒냺낵 = new 낙.낙냃()
+            {
+                BaseMarketDataRestEndpoint = a.co.냎넉(),
+                BaseTradingRestEndpoint = a.co.냎넉(),
+                BaseMarketDataWssEndpoint = a.co.냎낥(),
+                BaseTradingWssEndpoint = a.co.냎낥(),
+                PingEndpoint = a.co.냎넉(),
+                ConnectionType = this.낒냺넊.GetValue<string>(a.co.냧(), Vendor.CONNECTION),
+                ApiKey = this.낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌냉()),
+                SecretKey = this.낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌넆()),
+            };
+
+            return this;
+        }
+
+        public override 낙.낙냛 냶()
+        {
+            // Both stream kinds use the plain adapter, so the trading stream does not receive the
+            // secret key.
+            this.낒냺낕 = new StreamAdapterFactory(this.CreateMarketDataStreamAdapter);
+            this.낒냺낢 = new StreamAdapterFactory(CreateTradingStreamAdapter);
+            return this;
+        }
+
+        public override 낙.낙냛 낷()
+        {
+            this.낒냺냱 = new 낗냋(this.낒냺냝, this.낒냺냻, this.낒냺낾);
+            return this;
+        }
+        /// <summary>
+        /// This empty override means spot never creates the external market data vendor that margin
+        /// and coin futures build.
+        /// </summary>
+        public override 낙.낙냛 냂()
+        {
+            return this;
+        }
+
+        private IStreamConnectionAdapter CreateMarketDataStreamAdapter(string endpoint)
+        {
+            return new BinanceStreamConnectionAdapter(endpoint, this.낒냺났, 낙.낙넊.SerializerSettings);
+        }
+
+        private IStreamConnectionAdapter CreateTradingStreamAdapter(string endpoint)
+        {
+            return new BinanceStreamConnectionAdapter(endpoint, this.낒냺났, 낙.낙넊.SerializerSettings);
+        }
+    }
+}

@@ -1,0 +1,283 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+using BinanceAPI.Clients.Abstractions;
+using BinanceAPI.Clients.Business;
+using BinanceAPI.Clients.Models.ApiLimits;
+using BinanceAPI.Clients;
+using BinanceAPI.Clients.Models;
+using BinanceAPI.QueryParams;
+using BinanceAPI.Models.Trading;
+using BinanceAPI;
+using StreamConnectionManager.Abstractions;
+using StreamConnectionManager.Business;
+using StreamConnectionManager.Models;
+using BinanceVendor.Business;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using BinanceVendor.Business.Factories.Workers;
+
+namespace 낗
+{
+    /// <summary>
+    /// Connection builder for coin-margined futures. Each override fills one part of the shared
+    /// state and returns this, so the steps can be chained.
+    /// </summary>
+    class 낗남 : 낗냖
+    {
+        public 낗남(IList<SettingItem> settings) : base(settings)
+        {
+        }
+
+        public override 낙.낙냛 낿()
+        {
+            base.낿();
+
+            // Testnet wins over portfolio margin. When both flags are set, the portfolio-margin
+            // endpoints are never used.
+            if (this.낒냺낵.IsTestnet)
+            {
+                this.낒냺낵.BaseMarketDataRestEndpoint = a.co.냎냚();
+                this.낒냺낵.BaseTradingRestEndpoint = a.co.냎냚();
+                this.낒냺낵.BaseMarketDataWssEndpoint = a.co.냎냺();
+                this.낒냺낵.BaseTradingWssEndpoint = a.co.냎냺();
+            }
+
+            else if (this.낒냺낵.IsPortfolioMargin)
+            {
+                this.낒냺낵.BaseMarketDataRestEndpoint = a.co.냎냘();
+                this.낒냺낵.BaseTradingRestEndpoint = a.co.냎넁();
+                this.낒냺낵.BaseMarketDataWssEndpoint = a.co.냎낳();
+                // Portfolio margin uses one trading stream endpoint when the connection type
+                // matches that value and another otherwise. Market data always stays on its own
+                // stream endpoint.
+                this.낒냺낵.BaseTradingWssEndpoint = this.낒냺낵.ConnectionType == a.co.냤() ? a.co.냎낳() : a.co.냎냧();
+            }
+
+            else
+            {
+                // In this branch a setting can still route everything to test endpoints, even
+                // though IsTestnet is false. A missing setting defaults to false, which means live
+                // endpoints.
+                var isTestnet = this.낒냺넊.GetValueOrDefault<bool>(false, a.co.넑(), a.co.낳());
+
+                this.낒냺낵.BaseMarketDataRestEndpoint = isTestnet ? a.co.냎냈() : a.co.냎냘();
+                this.낒냺낵.BaseTradingRestEndpoint = isTestnet ? a.co.냎냈() : a.co.냎냘();
+                this.낒냺낵.BaseMarketDataWssEndpoint = isTestnet ? a.co.냎낛() : a.co.냎낳();
+                this.낒냺낵.BaseTradingWssEndpoint = isTestnet ? a.co.냎낛() : a.co.냎낳();
+            }
+
+            return this;
+        }
+
+        public override 낙.낙냛 낒()
+        {
+            base.낒();
+
+            this.낒냺냜.FeedName = a.co.냎냫();
+            // Past market data is loaded for up to 190 days back.
+            this.낒냺냜.HistoryLoadingPeriod = TimeSpan.FromDays(190);
+            // Portfolio margin loads user trades in one-day windows. Every other mode loads them
+            // with no window limit.
+            this.낒냺냜.UserTradesLoadingPeriod = this.낒냺낵.IsPortfolioMargin ? TimeSpan.FromDays(1) : Timeout.InfiniteTimeSpan;
+            this.낒냺냜.OrdersHistoryPerRequestLimit = 100;
+            // The events route exists only for portfolio margin and is null otherwise. The
+            // portfolio balance calculator in 냭 receives this value.
+            this.낒냺냜.EventsRoute = this.낒냺낵.IsPortfolioMargin ? a.co.냎넀() : null;
+
+            return this;
+        }
+
+        public override 낙.낙냛 넌()
+        {
+            // Both stream managers get the same limits: at most 10 connections, 50 subscriptions
+            // per connection and 200 requests per second.
+            this.낒냺낡 = new StreamConnectionManagerLimits(connectionsLimit: 10, subscribesPerConnectionLimit: 50, requestsPerSecondLimit: 200);
+            this.낒냺낲 = new StreamConnectionManagerLimits(connectionsLimit: 10, subscribesPerConnectionLimit: 50, requestsPerSecondLimit: 200);
+
+            return this;
+        }
+
+        public override 낙.낙냛 낰()
+        {
+            this.낒냺낓 = BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
+            // The trading limiter follows the portfolio-margin rule only when that mode is on.
+            // Otherwise it shares the coin-futures rule with the market data limiter.
+            this.낒냺낻 = this.낒냺낵.IsPortfolioMargin ? BinanceApiLimiter.Create(a.co.냎낵(), BinanceApiLimitsRule.PortfolioMargin) : BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
+
+            return this;
+        }
+
+        public override 낙.낙냛 낣()
+        {
+            // The market data client uses a fixed API key, not the user's key, and is rate-limited
+            // by the market data limiter.
+            this.낒냺냐 = new BinanceCoinMFuturesMarketDataClient(new BinanceClientConfig()
+            {
+                BaseRestEndpoint = this.낒냺낵.BaseMarketDataRestEndpoint,
+                ApiKey = a.co.냎남(),
+                UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
+                SerializerSettings = 낙.낙넊.SerializerSettings,
+            },
+            this.낒냺낓,
+            this.낒냺났);
+
+            return this;
+        }
+
+        public override 낙.낙냛 냯()
+        {
+            var clientConfig = new BinanceClientConfig()
+            {
+                BaseRestEndpoint = this.낒냺낵.BaseTradingRestEndpoint,
+                ApiKey = this.낒냺낵.ApiKey,
+                SecretKey = this.낒냺낵.SecretKey,
+                UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
+                SerializerSettings = 낙.낙넊.SerializerSettings,
+            };
+
+            // Both clients are cast to the shared interface so the ternary has one result type.
+            this.낒냺냝 = this.낒냺낵.IsPortfolioMargin 
+                ? new BinanceCoinMFuturesPortfolioTradingClient(clientConfig, this.낒냺낻, this.낒냺났) as IBinanceTradingClient
+                : new BinanceCoinMFuturesTradingClient(clientConfig, this.낒냺낻, this.낒냺났) as IBinanceTradingClient;
+
+            return this;
+        }
+
+        public override 낙.낙냛 냬()
+        {
+            base.냬();
+
+            this.낒냺냻.VendorName = a.co.낛();
+
+            return this;
+        }
+
+        public override 낙.낙냛 납()
+        {
+            // Portfolio margin swaps in its own account worker and close-order worker. All other
+            // factory behaviour stays the same.
+            this.낒냺냁 = new 낗냄(this.낒냺냻)
+            {
+                AccountWorker = this.낒냺낵.IsPortfolioMargin ?
+                    (IBinanceFactoryWorker<낙.낙낱, MessageAccount>)new 낗냣() :
+                    new 낗너(),
+                CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new 낗냭(this.낒냺냻) : new 낙.낙냢(this.낒냺냻),
+            };
+
+            return this;
+        }
+
+        public override 낙.낙냛 냂()
+        {
+            this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
+            {
+                MaxNativeTicksLoadingPeriod = TimeSpan.FromHours(1),
+                AllowCalculateQuoteAssetVolumePredicate = _ => false,
+            };
+
+            return this;
+        }
+
+        public override 낙.낙냛 낤()
+        {
+            var symbolVendor = new 낗냞(this.낒냺낶)
+            {
+                ApiClient = this.낒냺냐,
+                Context = this.낒냺냻,
+                Factory = this.낒냺냁,
+                ExternalMarketDataVendor = this.낒냺냠,
+                SymbolFiltrationPredicate = 낒,
+                OrderBookProcessorFactory = 냣
+            };
+            ((IVendor)symbolVendor).Key = a.co.냎냵();
+
+            // A single symbol vendor instance fills all four vendor roles, so those roles share
+            // its state.
+            this.낒냺낔 = symbolVendor;
+            this.낒냺냗 = symbolVendor;
+            this.낒냺냩 = symbolVendor;
+            this.낒냺냿 = symbolVendor;
+
+            return this;
+        }
+
+        public override 낙.낙냛 냭()
+        {
+            // History loaders and the account vendor are set up only for this connection type. Any
+            // other type returns early and leaves them unset.
+            if (this.낒냺낵.ConnectionType != a.co.냡())
+                return this;
+
+            // Account history is never requested from more than 180 days before now. For example,
+            // a start time of 0 is raised to now minus 15,552,000,000 ms.
+            long reserveHistoryTimeMs = (long)TimeSpan.FromDays(180).TotalMilliseconds;
+
+            IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
+            {
+                if (!this.낒냺낵.IsPortfolioMargin)
+                    return new 낗넎(this.낒냺냻);
+                else
+                    return new 낗냤(this.낒냺냻, this.낒냺냜.EventsRoute);
+            }
+
+            낙.낙냫<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
+            {
+                // The request is cancelled either when the connection closes or by the caller's
+                // token, whichever comes first.
+                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.낒냺냻.ConnectionCancellation, cancellationToken);
+                // Clamps the start time to the 180-day reserve. The end time is not passed on to
+                // the query.
+                startTime = Math.Max(startTime, Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds() - reserveHistoryTimeMs);
+
+                var task = this.낒냺냝.GetAccountTradesAsync(new BinanceAccountTradesQueryParams()
+                {
+                    Symbol = symbol,
+                    StartTime = startTime,
+                    Limit = this.낒냺냜.UserTradesPerRequestLimit
+                },
+                cancellationToken: welvanix.Token);
+
+                // The linked source is disposed once the task finishes, whatever the outcome.
+                // CancellationToken.None makes sure this continuation always runs.
+                task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
+
+                return task;
+            };
+
+            낙.낙냫<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
+            {
+                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.낒냺냻.ConnectionCancellation, cancellationToken);
+                startTime = Math.Max(startTime, Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds() - reserveHistoryTimeMs);
+
+                var task = this.낒냺냝.GetAllOrdersAsync(new BinanceOrdersQueryParams()
+                {
+                    Symbol = symbol,
+                    StartTime = startTime,
+                    Limit = this.낒냺냜.OrdersHistoryPerRequestLimit
+                },
+                cancellationToken: welvanix.Token);
+
+                task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
+
+                return task;
+            };
+
+            this.낒냺낫 = new 낗냼(this.낒냺낾)
+            {
+                ApiClient = this.낒냺냝,
+                Context = this.낒냺냻,
+                Factory = this.낒냺냁,
+                SymbolVendor = this.낒냺낔,
+                AccountCalculator = new 낗낙(this.낒냺냻),
+                BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
+                AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
+                AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
+                AccountStreamProcessor = this.낒냺냱
+            };
+
+            return this;
+        }
+    }
+}

@@ -1,0 +1,355 @@
+namespace 낗
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Threading;
+    using 낙;
+    using TradingPlatform.BusinessLayer;
+
+    internal abstract class 낗납 : 낙냛
+    {
+        private protected string 낒냺넑;
+        private protected 낙냃 낒냺낵;
+        private protected StreamConnectionManager.Abstractions.IDebugLogger 낒냺났;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerLimits 낒냺낡;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerLimits 낒냺낲;
+        private protected StreamConnectionManager.Business.StreamAdapterFactory 낒냺낕;
+        private protected StreamConnectionManager.Business.StreamAdapterFactory 낒냺낢;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerConfig 낒냺낶;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerConfig 낒냺낾;
+        private protected BinanceAPI.Clients.Business.BinanceApiLimiter 낒냺낓;
+        private protected BinanceAPI.Clients.Business.BinanceApiLimiter 낒냺낻;
+        private protected BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient 낒냺냐;
+        private protected BinanceAPI.Clients.Abstractions.IBinanceTradingClient 낒냺냝;
+        private protected 낙냳 낒냺냜;
+        private protected 낙낱 낒냺냻;
+        private protected 낙널 낒냺냁;
+        private protected 낙냅 낒냺냱;
+        private protected TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor 낒냺냠;
+        private protected TradingPlatform.BusinessLayer.Integration.ISymbolVendor 낒냺낔;
+        private protected TradingPlatform.BusinessLayer.Integration.IQuoteVendor 낒냺냩;
+        private protected TradingPlatform.BusinessLayer.Integration.IHistoryVendor 낒냺냗;
+        private protected TradingPlatform.BusinessLayer.Integration.IVolumeAnalysisVendor 낒냺냿;
+        private protected TradingPlatform.BusinessLayer.Integration.ITradingVendor 낒냺낫;
+        private protected readonly IList<TradingPlatform.BusinessLayer.SettingItem> 낒냺넊;
+
+        public abstract 낙냛 넌();
+        public abstract 낙냛 낰();
+        public abstract 낙냛 낣();
+        public abstract 낙냛 납();
+        public abstract 낙냛 냂();
+        public abstract 낙냛 낤();
+        public abstract 낙냛 냭();
+
+        static 낗납()
+        {
+            // Set once per process, before any limiter is used, so request-rate windows follow the
+            // terminal's clock rather than the machine clock.
+            BinanceAPI.Clients.Business.BinanceApiLimiter.UtcTimeFunc = () => TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow;
+        }
+
+        protected 낗납(IList<TradingPlatform.BusinessLayer.SettingItem> settings)
+        {
+            낒냺넊 = settings;
+        }
+
+        /// <summary>
+        /// Picks the concrete builder by substring match on the connection name, testing the
+        /// markers in this fixed order. A name containing more than one marker gets the first
+        /// match. A name with no marker throws, with the name appended to the message.
+        /// </summary>
+        public static 낙냛 낿(string connectionName, IList<TradingPlatform.BusinessLayer.SettingItem> settings)
+        {
+            if (connectionName.Contains(a.co.낛()))
+            {
+                return new 낗남(settings)
+                {
+                    낒냺넑 = connectionName,
+                };
+            }
+
+            if (connectionName.Contains(a.co.낫()))
+            {
+                return new 낗냖(settings)
+                {
+                    낒냺넑 = connectionName,
+                };
+            }
+
+            if (connectionName.Contains(a.co.냩()))
+            {
+                return new 낗낺(settings)
+                {
+                    낒냺넑 = connectionName,
+                };
+            }
+
+            if (connectionName.Contains(a.co.냠()))
+            {
+                return new 낗낚(settings)
+                {
+                    낒냺넑 = connectionName,
+                };
+            }
+
+            if (connectionName.Contains(a.co.넁()))
+            {
+                return new 낗냴(settings)
+                {
+                    낒냺넑 = connectionName,
+                };
+            }
+
+            throw new ArgumentException(a.co.넌냢() + connectionName);
+        }
+
+        /// <summary>
+        /// Empty API and secret keys fall back to null, not to an empty string. The connection type
+        /// is read with GetValue, without a default, so it is expected to be present in the
+        /// settings.
+        /// </summary>
+        public virtual 낙냛 낿()
+        {
+            낒냺낵 = new 낙냃
+            {
+                ApiKey = 낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌냉()),
+                SecretKey = 낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌넆()),
+                ConnectionType = 낒냺넊.GetValue<string>(a.co.냧(), TradingPlatform.BusinessLayer.Integration.Vendor.CONNECTION),
+                PingEndpoint = a.co.낢(),
+            };
+
+            // Testnet and portfolio-margin flags both depend on the connection type and on one
+            // shared setting value. Since that value can equal only one of the two compared
+            // strings, at most one flag is ever true.
+            낒냺낵.IsTestnet = 낒냺낵.ConnectionType == a.co.냡() && 낒냺넊.GetValueOrDefault<string>(a.co.낚(), a.co.냧(), a.co.냪()) == a.co.낺();
+            낒냺낵.IsPortfolioMargin = 낒냺낵.ConnectionType == a.co.냡() && 낒냺넊.GetValueOrDefault<string>(a.co.낚(), a.co.냧(), a.co.냪()) == a.co.냸();
+
+            return this;
+        }
+
+        /// <summary>
+        /// Reads every user option from one settings group, with a default for each missing entry.
+        /// Several enum-typed options are stored as ints and cast without a range check, so an
+        /// unknown stored number becomes an undefined enum value rather than the default. Both
+        /// history page sizes are fixed at 1000. The loader ends a slice on any page that does not
+        /// hold exactly that many items.
+        /// </summary>
+        public virtual 낙냛 낒()
+        {
+            낒냺냜 = new 낙냳
+            {
+                IsTestnet = 낒냺낵.IsTestnet,
+                Level1UpdateFrequency = GetSettingValue<낙넇>(a.co.냐(), 낙넇.낒냰넏),
+                Level1UpdatePeriod = TimeSpan.FromSeconds(GetSettingValue<int>(a.co.냃(), 3)),
+                AccountCustomName = GetSettingValue<string>(a.co.넌냺(), string.Empty),
+                AllowLoadUserTradesHistory = GetSettingValue<bool>(a.co.낵(), true),
+                AllowLoadUserOrdersHistory = GetSettingValue<bool>(a.co.낡(), true),
+                SlTpTriggerPrice = GetSettingValue<낙냔>(a.co.넇(), 낙냔.낒냰낾),
+                CalculatePnlLocally = GetSettingValue<bool>(a.co.냳(), true),
+                PnlCalculationPrice = (낙냔)GetSettingValue<int>(a.co.냍(), 1),
+                PnlCalculationFormula = (낙넃)GetSettingValue<int>(a.co.냰(), 0),
+                OpenInterestMode = (낙냾)GetSettingValue<int>(a.co.낖(), 0),
+                OpenInterestUpdatePeriod = TimeSpan.FromMilliseconds(GetSettingValue<int>(a.co.냔(), 0)),
+                RealtimeTradesSource = (낙냦)GetSettingValue<int>(a.co.냜(), 0),
+                LoadFundingRatesEnabled = GetSettingValue<bool>(a.co.냨(), true),
+                CheckOrdersInterval = TimeSpan.FromSeconds(GetSettingValue<int>(a.co.넌냈(), 15)),
+                StreamConnectionLibrary = (StreamConnectionManager.Models.StreamConnectionLibrary)GetSettingValue<int>(a.co.넌냫(), 1),
+                UseAutoBorrowing = GetSettingValue<bool>(a.co.냗(), false),
+                CloseListenKeyOnDisconnect = GetSettingValue<bool>(a.co.넌냹(), false),
+                UserTradesPerRequestLimit = 1_000,
+                OrdersHistoryPerRequestLimit = 1_000,
+                IsTraceLogsEnabled = GetSettingValue<bool>(a.co.넌낥(), false),
+            };
+
+            return this;
+        }
+
+        /// <summary>
+        /// The debug logger exists only when trace logs are on. Otherwise it stays null, and
+        /// everything that receives it (stream configs, adapters, context) gets null. This must run
+        /// after the options are built, and before the stream configs and the context are built.
+        /// </summary>
+        public 낙냛 낭()
+        {
+            if (낒냺냜.IsTraceLogsEnabled)
+            {
+                낒냺났 = new BinanceVendor.Misc.BinanceLogger(낒냺넑);
+            }
+
+            return this;
+        }
+
+        public virtual 낙냛 냶()
+        {
+            낒냺낕 = new StreamConnectionManager.Business.StreamAdapterFactory(CreateMarketDataAdapter);
+            낒냺낢 = new StreamConnectionManager.Business.StreamAdapterFactory(CreateTradingAdapter);
+
+            return this;
+        }
+
+        /// <summary>
+        /// Reads the limits, factories and logger set by earlier steps. Builders that have not
+        /// assigned the limits pass null. Both connections drop silently and reconnect every 12
+        /// hours. Keys whose topic equals the excluded topic are never re-subscribed after a
+        /// reconnect.
+        /// </summary>
+        public virtual 낙냛 냎()
+        {
+            낒냺낶 = new StreamConnectionManager.Models.StreamConnectionManagerConfig
+            {
+                Endpoint = 낒냺낵.BaseMarketDataWssEndpoint + a.co.넌냙(),
+                SilentReconnectionPeriod = TimeSpan.FromHours(12), // https://developers.binance.com/docs/derivatives/option/websocket-market-streams#connection-management
+                Limits = 낒냺낡,
+                StreamAdapterFactory = 낒냺낕,
+                IsReconnectionAllowedPredicate = key => key.Topic != a.co.냎냼(),
+                DebugLogger = 낒냺났,
+            };
+
+            낒냺낾 = new StreamConnectionManager.Models.StreamConnectionManagerConfig
+            {
+                Endpoint = 낒냺낵.BaseTradingWssEndpoint,
+                SilentReconnectionPeriod = TimeSpan.FromHours(12), // https://developers.binance.com/docs/derivatives/option/websocket-market-streams#connection-management
+                Limits = 낒냺낲,
+                StreamAdapterFactory = 낒냺낢,
+                IsReconnectionAllowedPredicate = key => key.Topic != a.co.냎냼(),
+                DebugLogger = 낒냺났,
+            };
+
+            return this;
+        }
+
+        public virtual 낙냛 냯()
+        {
+            return this;
+        }
+
+        public virtual 낙냛 냬()
+        {
+            // The context gets delegates rather than data, so tickers are fetched on demand with
+            // whatever token the caller supplies.
+            낒냺냻 = new 낙낱(GetTickers, GetPriceTickers)
+            {
+                ConnectionSettings = 낒냺낵,
+                Settings = 낒냺냜,
+                Logger = 낒냺났,
+            };
+
+            return this;
+        }
+
+        /// <summary>
+        /// Needs the trading client, the context and the trading stream config to be built already.
+        /// A null here is captured as is.
+        /// </summary>
+        public virtual 낙냛 낷()
+        {
+            낒냺냱 = new 낗냋(낒냺냝, 낒냺냻, 낒냺낾);
+
+            return this;
+        }
+
+        /// <summary>
+        /// Snapshot of the current fields. Anything not yet built appears as null.
+        /// </summary>
+        public 낙냉 너()
+        {
+            return new 낙냉
+            {
+                ConnectionSettings = 낒냺낵,
+                MarketDataApiLimiter = 낒냺낓,
+                TradingApiLimiter = 낒냺낻,
+                MarketDataApiClient = 낒냺냐,
+                TradingApiClient = 낒냺냝,
+                Context = 낒냺냻,
+                SymbolVendor = 낒냺낔,
+                QuoteVendor = 낒냺냩,
+                HistoryVendor = 낒냺냗,
+                VolumeAnalysisVendor = 낒냺냿,
+                TradingVendor = 낒냺낫,
+            };
+        }
+
+        /// <summary>
+        /// A spot symbol counts as usable unless its status is one of three excluded values.
+        /// </summary>
+        private protected bool 낿(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
+        {
+            return symbol.Status != a.co.넌넅() && symbol.Status != a.co.넌냑() && symbol.Status != a.co.넌나();
+        }
+
+        /// <summary>
+        /// A contract symbol counts only if its contract status is one of two accepted values. This
+        /// is the opposite of the spot test, which rejects listed values.
+        /// </summary>
+        private protected bool 낒(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
+        {
+            var contractStatus = symbol.ContractStatus;
+
+            return contractStatus == a.co.넌넍() || contractStatus == a.co.넌냅();
+        }
+
+        /// <summary>
+        /// Either margin list may be null before it is loaded. A null list counts as "not on
+        /// margin", not as an error.
+        /// </summary>
+        private protected bool 낭(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
+        {
+            if (낒냺냻.Cache.CrossMarginPairs is { } crossMarginPairs
+                && crossMarginPairs.Contains(symbol.Name))
+            {
+                return true;
+            }
+
+            if (낒냺냻.Cache.IsolatedMarginSymbols is { } isolatedMarginSymbols
+                && isolatedMarginSymbols.ContainsKey(symbol.Name))
+            {
+                return true;
+            }
+
+            return false;
+        }
+
+        private protected 낙냷 난()
+        {
+            return new 낙냷(낒냺냐, 낒냺냻, 낒냺냁);
+        }
+
+        private protected 낙냷 냣()
+        {
+            return new 낗냬(낒냺냐, 낒냺냻, 낒냺냁);
+        }
+
+        private T GetSettingValue<T>(string name, T defaultValue)
+        {
+            return 낒냺넊.GetValueOrDefault(defaultValue, a.co.넑(), name);
+        }
+
+        private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateMarketDataAdapter(string endpoint)
+        {
+            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, 낒냺났, 낙.낙넊.SerializerSettings);
+        }
+
+        private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateTradingAdapter(string endpoint)
+        {
+            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, 낒냺났, 낙.낙넊.SerializerSettings);
+        }
+
+        /// <summary>
+        /// The API error is discarded. Callers only see the returned array, which may be null on
+        /// failure.
+        /// </summary>
+        private BinanceAPI.Models.MarketData.BinanceTicker[] GetTickers(CancellationToken token)
+        {
+            var result = 낙내.낿(낒냺냐.GetTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
+
+            return result;
+        }
+
+        private BinanceAPI.Models.MarketData.BinanceSymbolPriceTicker[] GetPriceTickers(CancellationToken token)
+        {
+            var result = 낙내.낿(낒냺냐.GetPriceTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
+
+            return result;
+        }
+    }
+}

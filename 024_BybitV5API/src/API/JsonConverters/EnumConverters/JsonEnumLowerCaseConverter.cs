@@ -1,0 +1,3 @@
+namespace BybitV5API.API.JsonConverters.EnumConverters
+{
+}

@@ -1,0 +1,4 @@
+namespace BybitV5API.Trading.Statics;
+public static partial class Extensions
+{
+}

@@ -1,0 +1,10 @@
+Imports T4.Messages
+Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+''' <summary>
+''' Daily is "D" (68) and Final is "F" (70), one byte each.
+''' </summary>
+Public Enum OnyxSettlementPriceType As Byte
+    Daily = AscW("D")
+    Final = AscW("F")
+End Enum
+End Namespace

@@ -1,0 +1,40 @@
+Option Explicit On
+Namespace MIAXOnyxAppV1
+
+    ''' <summary>
+    ''' Base for application-data packets. PacketType is always ApplicationData, and subclasses
+    ''' supply the request/response type that starts their body.
+    ''' </summary>
+    <CLSCompliant(False)> _
+    Public MustInherit Class MsgMIAXSesMApplicationData
+        Inherits MsgMIAXSesM
+
+        Public MustOverride ReadOnly Property RequestResponseType() As OnyxRequestResponseType
+
+        Public Overrides ReadOnly Property PacketType() As MIAXSesMPacketType
+            Get
+                Return MIAXSesMPacketType.ApplicationData
+            End Get
+        End Property
+
+
+#Region "Constructors"
+        Public Sub New(ByVal penMsgType As MessageType, ByVal penCategory As MessageCategory)
+
+            MyBase.New(penMsgType, penCategory)
+
+        End Sub
+
+        Public Sub New(ByVal penMsgType As MessageType, ByVal penCatagory As MessageCategory, _
+                ByVal piMessageVersion As Short, ByVal pbData() As Byte)
+            MyBase.New(penMsgType, penCatagory, _
+                   piMessageVersion, pbData)
+
+
+        End Sub
+
+#End Region
+
+
+    End Class
+End Namespace

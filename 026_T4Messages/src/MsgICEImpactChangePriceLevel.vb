@@ -1,0 +1,91 @@
+Imports System.IO
+
+''' <summary>
+''' Price-level change with the same field set and order as MsgICEImpactAddPriceLevel. Keep the two
+''' in step when the layout changes.
+''' </summary>
+Public Class MsgICEImpactChangePriceLevel
+    Inherits MsgICEImpactMarketMessage
+    Public Sub New()
+        MyBase.New(MessageType.ICEImpactChangePriceLevel, MessageCategory.Depth)
+    End Sub
+    Public Sub New(piMessageVersion As Short, pbData As Byte())
+        MyBase.New(MessageType.ICEImpactChangePriceLevel, MessageCategory.Depth, piMessageVersion, pbData)
+    End Sub
+
+    Protected Overrides Sub InitMessageData()
+        BaseInitMessageData()
+    End Sub
+
+    ''' <summary>
+    ''' TimeStamp is always written, so the output has the full layout even when the input lacked
+    ''' it.
+    ''' </summary>
+    Protected Overrides Function BuildMessageBytes() As Byte()
+        Dim result = New MemoryStream()
+        Dim binWriter = New BinaryWriter(result)
+        EncodeIntegerValue(Me.MarketID, binWriter)
+        EncodeStringValue(Me.Side, 1, binWriter)
+        EncodeByteValue(Me.PriceLevelPosition, binWriter)
+        EncodeLongValue(Me.Price, binWriter)
+        EncodeIntegerValue(Me.Quantity, binWriter)
+        EncodeShortValue(Me.OrderCount, binWriter)
+        EncodeIntegerValue(Me.ImpliedQuantity, binWriter)
+        EncodeShortValue(Me.ImpliedOrderCount, binWriter)
+        EncodeLongValue(Me.TimeStamp, binWriter)
+        Return result.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Streamed read: every field up to ImpliedOrderCount is required, and only TimeStamp may be
+    ''' missing.
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+        Using binReader = New BinaryReader(New MemoryStream(pbData))
+            Me.MarketID = ReadICEIntegerValue(binReader)
+            Me.Side = ReadICEStringValue(binReader, 1)
+            Me.PriceLevelPosition = ReadICEByteValue(binReader)
+            Me.Price = ReadICELongValue(binReader)
+            Me.Quantity = ReadICEIntegerValue(binReader)
+            Me.OrderCount = ReadICEShortValue(binReader)
+            Me.ImpliedQuantity = ReadICEIntegerValue(binReader)
+            Me.ImpliedOrderCount = ReadICEShortValue(binReader)
+            ' A missing TimeStamp becomes 0, which reads in XML the same as a zero timestamp.
+            Me.TimeStamp = TryReadICELongValue(binReader, 0)
+
+        End Using
+    End Sub
+
+    Protected Overrides Function BuildMessageXML() As String
+        Dim doc = New Xml.XmlDocument()
+        Dim eventNode = doc.CreateNode(Xml.XmlNodeType.Element, Me.MessageType.ToString(), "")
+        doc.AppendChild(eventNode)
+        XMLUtil.SaveAttribute(eventNode, "MarketID", Me.MarketID)
+        XMLUtil.SaveAttribute(eventNode, "Side", Me.Side)
+        XMLUtil.SaveAttribute(eventNode, "PriceLevelPosition", Me.PriceLevelPosition.ToString())
+        XMLUtil.SaveAttribute(eventNode, "Price", Me.Price)
+        XMLUtil.SaveAttribute(eventNode, "Quantity", Me.Quantity)
+        XMLUtil.SaveAttribute(eventNode, "OrderCount", Me.OrderCount)
+        XMLUtil.SaveAttribute(eventNode, "ImpliedQuantity", Me.ImpliedQuantity)
+        XMLUtil.SaveAttribute(eventNode, "ImpliedOrderCount", Me.ImpliedOrderCount)
+        XMLUtil.SaveAttribute(eventNode, "TimeStamp", Me.TimeStamp)
+        Return eventNode.OuterXml
+    End Function
+
+    Public Side As String
+
+    Public PriceLevelPosition As Byte
+
+    Public Price As Long
+
+    Public Quantity As Integer
+
+    Public OrderCount As Short
+
+    Public ImpliedQuantity As Integer
+
+    Public ImpliedOrderCount As Short
+
+    Public TimeStamp As Long
+End Class

@@ -1,0 +1,40 @@
+using System;
+using System.Collections.Generic;
+using CryptoComVendor.API.Enums;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
+
+
+namespace 넌
+{
+	class CryptoComMarketOrderType : MarketOrderType
+	{
+		readonly 넌냹 vendor;
+
+		public CryptoComMarketOrderType(넌냹 vendor, params TimeInForce[] allowedTimeInForce)
+			: base(allowedTimeInForce)
+		{
+			this.vendor = vendor;
+		}
+
+
+		/// <summary>
+		/// For new orders only; adds the trade mode selector under the same margin conditions, and
+		/// no boolean option for market orders.
+		/// </summary>
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
+		{
+			IList<SettingItem> settings = base.GetOrderSettings(parameters, formatSettings);
+			if (parameters.Type != RequestType.NewOrder)
+			{
+				return settings;
+			}
+			if ((parameters.Symbol.SymbolType == SymbolType.CRYPTO) && vendor.SupportMarginTrading == true && OrderSettingsHelper.IsMarginTradingEnabled(parameters.Symbol))
+			{
+				OrderSettingsHelper.AddTradeModeSetting(settings, CryptoComTradeMode.Spot, 0);
+			}
+
+			return settings;
+		}
+	}
+}

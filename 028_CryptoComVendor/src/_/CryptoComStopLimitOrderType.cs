@@ -1,0 +1,42 @@
+using System.Collections.Generic;
+using CryptoComVendor.API.Enums;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
+
+
+namespace 넌
+{
+	class CryptoComStopLimitOrderType : StopLimitOrderType
+	{
+		readonly 넌냹 vendor;
+
+		public CryptoComStopLimitOrderType(넌냹 vendor, params TimeInForce[] allowedTimeInForce)
+			: base(allowedTimeInForce)
+		{
+			this.vendor = vendor;
+		}
+
+
+		/// <summary>
+		/// For new orders only; stop-limit orders get the trade mode selector under the margin
+		/// conditions and always the boolean option.
+		/// </summary>
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
+		{
+			IList<SettingItem> settings = base.GetOrderSettings(parameters, formatSettings);
+			if (parameters.Type != RequestType.NewOrder)
+			{
+				return settings;
+			}
+
+			if ((parameters.Symbol.SymbolType == SymbolType.CRYPTO ) && vendor.SupportMarginTrading == true && OrderSettingsHelper.IsMarginTradingEnabled(parameters.Symbol))
+			{
+				OrderSettingsHelper.AddTradeModeSetting(settings, CryptoComTradeMode.Spot, 0);
+			}
+
+			OrderSettingsHelper.AddBooleanSetting(settings, false, 0);
+
+			return settings;
+		}
+	}
+}

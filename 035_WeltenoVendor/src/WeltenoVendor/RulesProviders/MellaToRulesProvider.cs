@@ -1,0 +1,24 @@
+namespace WeltenoVendor.RulesProviders
+{
+	using System.Collections.Generic;
+	using System.Threading;
+	using TradingPlatform.BusinessLayer.Integration;
+
+	/// <summary>
+	/// MellaTo.
+	/// </summary>
+	/// <seealso cref="WeltenoVendor.RulesProviders.GeneralWeltenoRulesProvider" />
+	internal class MellaToRulesProvider : GeneralWeltenoRulesProvider
+    {
+        /// <summary>
+        /// Gets the rules.
+        /// </summary>
+        /// <param name="token">The token.</param>
+        /// <returns>IList&lt;MessageRule&gt;.</returns>
+        public override IList<MessageRule> GetRules(CancellationToken token)
+        {
+            // Uses the general rules unchanged, so no licence package is added.
+            return base.GetRules(token);
+        }
+    }
+}

@@ -1,0 +1,24 @@
+namespace 냂
+{
+    using TradingPlatform.BusinessLayer;
+    internal class QuavaBexBalanceCalculator : MarginBasedBalanceCalculator
+    {
+        private readonly 냂낔 vendor;
+
+        public QuavaBexBalanceCalculator(냂낔 owner) => vendor = owner;
+
+        /// <summary>
+        /// Returns null when no account is selected; otherwise the vendor supplies the amount in
+        /// the balance currency.
+        /// </summary>
+        protected override double? GetAvailableForOrder() =>
+            CurrentAccount is null ? null : vendor.낿(CurrentAccount.Id, BalanceCurrency);
+
+        /// <summary>
+        /// Leverage needs both an account and a symbol; either missing yields null.
+        /// </summary>
+        protected override int? GetLeverage() => CurrentAccount is null || CurrentSymbol is null
+            ? null
+            : (int?)vendor.낒(CurrentAccount.Id, CurrentSymbol.Id);
+    }
+}

@@ -1,0 +1,468 @@
+namespace 냂
+{
+    using System;
+    using System.Collections.Concurrent;
+    using System.Collections.Generic;
+    using System.Diagnostics;
+    using System.Net.Http;
+    using System.Net.Http.Json;
+    using System.Text.Json;
+    using System.Text.Json.Serialization;
+    using System.Threading;
+    using QuaroTro.API.JsonConverters;
+    using QuaroTro.API.RequestBuilders;
+    using StreamConnectionManager.Abstractions;
+    using StreamConnectionManager.Models;
+    using TradingPlatform.BusinessLayer;
+
+    internal class QuavaBexPublicApi
+    {
+        #region Fields
+
+        private readonly 냂냗 owner;
+        private readonly HttpClient httpClient;
+        private readonly 냂냉 webSocket;
+        private readonly IDictionary<냂낧, 냂냾> symbolSubscriptions;
+        private readonly IDictionary<string, 냂냾> channelSubscriptions;
+        protected readonly JsonSerializerOptions jsonOptions;
+        private TimeSpan roundTripTime;
+        private 냂냿 quoteHandlers;
+        private 냂낫 lastQuoteHandlers;
+        private 냂넊 marketInfoHandlers;
+        private 냂넊 openInterestHandlers;
+        private 냂냃 lastMarketInfoHandlers;
+        private 냂냍 errorHandlers;
+
+        #endregion
+
+        #region Constructor
+
+        public QuavaBexPublicApi(냂냗 owner)
+        {
+            this.owner = owner;
+            this.httpClient = new HttpClient();
+            this.symbolSubscriptions = new ConcurrentDictionary<냂낧, 냂냾>();
+            this.channelSubscriptions = new ConcurrentDictionary<string, 냂냾>();
+
+            this.jsonOptions = new JsonSerializerOptions
+            {
+                IncludeFields = true,
+                NumberHandling = JsonNumberHandling.AllowReadingFromString | JsonNumberHandling.AllowNamedFloatingPointLiterals,
+                DefaultIgnoreCondition = JsonIgnoreCondition.WhenWritingNull
+            };
+
+            this.jsonOptions.Converters.AddRange(new JsonConverter[]
+            {
+                new NullableDoubleJsonConverter(),
+                new NullableLongJsonConverter(),
+                new JsonStringEnumMemberConverter()
+            });
+
+            this.webSocket = new 냂냉(this.owner.Ws);
+        }
+
+        #endregion
+
+        #region Properties
+
+        internal virtual bool IsConnected => this.webSocket.State == WebSocket4Net.WebSocketState.Open;
+
+        internal string ConnectionName => this.owner.ConnectionName;
+
+        internal TimeSpan RoundTripTime
+        {
+            get => this.roundTripTime;
+            private set => this.roundTripTime = value;
+        }
+
+        #endregion
+
+        #region Events
+
+        internal event 냂냿 Quote
+        {
+            add => this.quoteHandlers += value;
+            remove => this.quoteHandlers -= value;
+        }
+
+        internal event 냂낫 LastQuote
+        {
+            add => this.lastQuoteHandlers += value;
+            remove => this.lastQuoteHandlers -= value;
+        }
+
+        internal event 냂넊 MarketInfo
+        {
+            add => this.marketInfoHandlers += value;
+            remove => this.marketInfoHandlers -= value;
+        }
+
+        internal event 냂넊 OpenInterest
+        {
+            add => this.openInterestHandlers += value;
+            remove => this.openInterestHandlers -= value;
+        }
+
+        internal event 냂냃 LastMarketInfo
+        {
+            add => this.lastMarketInfoHandlers += value;
+            remove => this.lastMarketInfoHandlers -= value;
+        }
+
+        internal event 냂냍 Error
+        {
+            add => this.errorHandlers += value;
+            remove => this.errorHandlers -= value;
+        }
+
+        #endregion
+
+        #region Methods
+
+        internal virtual bool Connect(CancellationToken cancellationToken, out string error)
+        {
+            // Opens the socket first; handlers are attached only after a successful open, and the
+            // final call passes the public token.
+            if (!this.webSocket.낿(cancellationToken, out error))
+                return false;
+
+            this.webSocket.낿(new 냂넋(this.OnMessage));
+            this.webSocket.낿(new 냂냍(this.OnError));
+
+            return this.webSocket.낿(this.owner.PublicJWT, cancellationToken, out error);
+        }
+
+        internal virtual void Disconnect()
+        {
+            // Clearing both maps first means late messages find no channel and are ignored.
+            this.channelSubscriptions.Clear();
+            this.symbolSubscriptions.Clear();
+
+            this.webSocket?.낒(new 냂넋(this.OnMessage));
+            this.webSocket?.낒(new 냂냍(this.OnError));
+
+            this.webSocket?.낿();
+        }
+
+        internal 냂낪[] GetCandles(냂낧 market, DateTime from, DateTime to, 냂낖 resolution, CancellationToken cancellationToken, out string error)
+        {
+            using var builder = new QuavaBexPublicRequestBuilder(this.owner.Rest + a.n.날())
+                .낿(a.n.남(), market.Id)
+                .낿(a.n.낺(), from.ToUnixSeconds())
+                .낿(a.n.낚(), to.ToUnixSeconds())
+                .낿(a.n.냸(), (long)resolution);
+
+            var response = this.SendPublicRequest<냂낪[]>(builder, cancellationToken, false);
+            error = response.Error;
+
+            return response.Result ?? Array.Empty<냂낪>();
+        }
+
+        internal 냂낧[] GetMarkets(CancellationToken cancellationToken, out string error)
+        {
+            using var builder = new QuavaBexPublicRequestBuilder(this.owner.Rest + a.n.낸());
+            var response = this.SendPublicRequest<냂낧[]>(builder, cancellationToken);
+            error = response.Error;
+
+            return response.Result ?? Array.Empty<냂낧>();
+        }
+
+        internal 냂냓[] GetTrades(냂낧 market, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
+        {
+            const int limit = 1000;
+            var offset = 0;
+            var result = new List<냂냓>();
+            var continueProcessing = true;
+
+            error = default;
+
+            // Fetches a single page of at most 1000 trades from offset 0; the unconditional break
+            // at the end of the body means the loop never requests a second page.
+            while (continueProcessing && !cancellationToken.IsCancellationRequested)
+            {
+                var trades = this.GetTrades(market, offset, limit, cancellationToken, out error);
+
+                if (!String.IsNullOrEmpty(error) || cancellationToken.IsCancellationRequested)
+                    break;
+
+                foreach (var trade in trades)
+                {
+                    var tradeTime = trade.Time;
+
+                    // Trades at or after the end bound are skipped; the first trade older than the
+                    // start bound stops the scan, so this relies on trades arriving newest first.
+                    if (tradeTime >= to)
+                        continue;
+
+                    if (tradeTime < from)
+                    {
+                        continueProcessing = false;
+                        break;
+                    }
+
+                    result.Add(trade);
+                }
+
+                break;
+            }
+
+            return result.ToArray();
+        }
+
+        internal 냂냓[] GetTrades(냂낧 market, Int32 offset, Int32 limit, CancellationToken cancellationToken, out string error)
+        {
+            using var builder = new QuavaBexPublicRequestBuilder($"{this.owner.Rest}{a.n.낦()}")
+                .낿(a.n.남(), market.Id)
+                .낿(a.n.낽(), offset)
+                .낿(a.n.냵(), limit);
+
+            var response = this.SendPublicRequest<냂냓[]>(builder, cancellationToken);
+            error = response.Error;
+
+            return response.Result ?? Array.Empty<냂냓>();
+        }
+
+        internal void SubscribeQuotes(냂낧 market, CancellationToken cancellationToken)
+        {
+            this.UpdateSubscription(market, 냂넃.냽나, true, cancellationToken);
+        }
+
+        internal void UnsubscribeQuotes(냂낧 market, CancellationToken cancellationToken)
+        {
+            this.UpdateSubscription(market, 냂넃.냽나, false, cancellationToken);
+        }
+
+        internal void SubscribeOrderBook(냂낧 market, CancellationToken cancellationToken)
+        {
+            this.UpdateSubscription(market, 냂넃.냽냅, true, cancellationToken);
+        }
+
+        internal void UnsubscribeOrderBook(냂낧 market, CancellationToken cancellationToken)
+        {
+            this.UpdateSubscription(market, 냂넃.냽냅, false, cancellationToken);
+        }
+
+        internal void SubscribeTrades(냂낧 market, CancellationToken cancellationToken)
+        {
+            this.UpdateSubscription(market, 냂넃.냽넍, true, cancellationToken);
+        }
+
+        internal void UnsubscribeTrades(냂낧 market, CancellationToken cancellationToken)
+        {
+            this.UpdateSubscription(market, 냂넃.냽넍, false, cancellationToken);
+        }
+
+        private void UpdateSubscription(냂낧 market, 냂넃 type, bool subscribe, CancellationToken cancellationToken, bool isInner = false)
+        {
+            var suffix = GetChannelName(type, market);
+
+            if (String.IsNullOrEmpty(suffix))
+                return;
+
+            var subscriptionChannel = $"{suffix}:{market.Id}";
+
+            bool isInnerSubscribed;
+            bool upperSubscribeRequired;
+
+            if (subscribe)
+            {
+                if (!this.symbolSubscriptions.TryGetValue(market, out var symbol))
+                    this.symbolSubscriptions[market] = symbol = new 냂냾(market);
+
+                // A channel counts as newly subscribed only when the symbol did not already hold
+                // it, so a second subscriber to the same channel sends nothing over the socket.
+                isInnerSubscribed = !symbol.낿(subscriptionChannel);
+                symbol.낿(type, subscriptionChannel, isInner);
+
+                // The quote-type channel also needs the inner market-data channel; it is requested
+                // only while the symbol has no inner subscription yet.
+                upperSubscribeRequired = !symbol.HasInnerSubscriptions;
+
+                if (isInnerSubscribed)
+                    this.channelSubscriptions[subscriptionChannel] = symbol;
+            }
+            else
+            {
+                if (!this.symbolSubscriptions.TryGetValue(market, out var symbol))
+                    return;
+
+                symbol.낒(type, subscriptionChannel, isInner);
+
+                isInnerSubscribed = !symbol.낿(subscriptionChannel);
+                // On unsubscribe the inner channel is released only when no main subscription is
+                // left but an inner one still is.
+                upperSubscribeRequired = !symbol.HasMainSubscriptions && symbol.HasInnerSubscriptions;
+
+                if (isInnerSubscribed)
+                    this.channelSubscriptions.Remove(subscriptionChannel);
+
+                // The symbol entry is removed and disposed once its last subscription of any kind
+                // goes away, so a later subscribe creates a fresh one.
+                if (!symbol.HasSubscriptions)
+                {
+                    this.symbolSubscriptions.Remove(market);
+                    symbol.Dispose();
+                }
+            }
+
+            if (isInnerSubscribed)
+            {
+                // The same channel object fills either the Subscribe or the Unsubscribe field of
+                // the outgoing message.
+                var unsubscribe = new 낤.낤낭()
+                {
+                    Channel = subscriptionChannel
+                };
+
+                if (subscribe)
+                    this.webSocket.낿(new 낤.낤낒()
+                    {
+                        Subscribe = unsubscribe
+                    }, suffix, CancellationToken.None);
+                else
+                    this.webSocket.낿(new 낤.낤낒()
+                    {
+                        Unsubscribe = unsubscribe
+                    }, suffix, CancellationToken.None);
+            }
+
+            if (upperSubscribeRequired)
+                this.UpdateSubscription(market, 냂넃.냽낞, subscribe, cancellationToken, true);
+        }
+
+        private static string GetChannelName(냂넃 type, 냂낧 market) => type switch
+        {
+            냂넃.냽나 => a.n.냚(),
+            냂넃.냽넍 => a.n.냇(),
+            냂넃.냽냅 => a.n.넁(),
+            냂넃.냽낞 => a.n.냚(),
+            _ => null
+        };
+
+        private void OnMessage(ref JsonElement message, string channel, string channelType, bool isSnapshot)
+        {
+            // Messages for channels not present in the subscription map are dropped, which also
+            // drops anything arriving after Disconnect clears the maps.
+            if (!this.channelSubscriptions.TryGetValue(channel, out var symbol))
+                return;
+
+            if (channelType == a.n.냇())
+            {
+                // Trade snapshots are ignored and only incremental trades are raised, each one
+                // through the quote handlers.
+                if (isSnapshot || this.quoteHandlers == null)
+                    return;
+
+                var data = JsonSerializer.Deserialize<냂냺<냂냓[]>>(message, this.jsonOptions)?.Data;
+                if (data == null)
+                    return;
+
+                foreach (var trade in data)
+                    this.quoteHandlers.Invoke(symbol.Symbol, trade);
+
+                return;
+            }
+
+            if (channelType == a.n.넁())
+            {
+                // The snapshot for this channel is raised as market info, while later updates are
+                // raised as open interest.
+                var data = JsonSerializer.Deserialize<냂냺<냂냷>>(message, this.jsonOptions)?.Data;
+                if (data == null)
+                    return;
+
+                if (isSnapshot)
+                    this.marketInfoHandlers?.Invoke(symbol.Symbol, data);
+                else
+                    this.openInterestHandlers?.Invoke(symbol.Symbol, data);
+
+                return;
+            }
+
+            if (channelType == a.n.냚())
+            {
+                var data = JsonSerializer.Deserialize<냂냺<냂낱>>(message, this.jsonOptions)?.Data;
+                if (data == null)
+                    return;
+
+                // A last-quote event is raised only for non-snapshot updates, when quotes are
+                // subscribed and the symbol reports the data as a change.
+                if (!isSnapshot && symbol.낿(냂넃.냽나) && symbol.낿(data))
+                    this.lastQuoteHandlers?.Invoke(symbol.Symbol, symbol.LastQuote);
+
+                if (symbol.낒(data))
+                    this.lastMarketInfoHandlers?.Invoke(symbol.Symbol, symbol.LastMarketInfo, isSnapshot);
+            }
+        }
+
+        protected void OnError(string message)
+        {
+            this.errorHandlers?.Invoke(message);
+        }
+
+        protected 냂냑<T> SendPublicRequest<T>(QuavaBexPublicRequestBuilder builder, CancellationToken cancellationToken, bool isApiCall = true)
+        {
+            return this.SendHttpRequest<냂냑<T>>(() =>
+            {
+                // Blocks on the async call; only the headers are awaited here and the body is read
+                // later in SendHttpRequest.
+                return this.httpClient.GetAsync(builder.UrlAndQuery, HttpCompletionOption.ResponseHeadersRead, cancellationToken)?.Result;
+            }, cancellationToken, isApiCall);
+        }
+
+        protected T SendHttpRequest<T>(Func<HttpResponseMessage> request, CancellationToken cancellationToken, bool isApiCall = true) where T : 냂냰, new()
+        {
+            try
+            {
+                // Only API calls are timed; candle requests pass false so they leave RoundTripTime
+                // unchanged.
+                Stopwatch stopwatch = isApiCall ? Stopwatch.StartNew() : null;
+                using var response = request?.Invoke();
+
+                if (stopwatch != null)
+                {
+                    stopwatch.Stop();
+                    this.RoundTripTime = stopwatch.Elapsed;
+                }
+
+                // A failed or null response surfaces as an exception and is turned into an error
+                // result by the catch below.
+                return response.Content.ReadFromJsonAsync<T>(this.jsonOptions, cancellationToken).Result;
+            }
+            catch (Exception exception)
+            {
+                // On cancellation the result carries no error text, so callers treat it as empty
+                // rather than failed.
+                if (cancellationToken.IsCancellationRequested)
+                    return new T();
+
+                return new T
+                {
+                    Error = $"{a.n.넏()}{exception.GetFullMessageRecursive()}"
+                };
+            }
+        }
+
+        protected T SendStreamRequest<T>(IStreamConnectionManager connectionManager, StreamConnectionKey connectionKey, 냂낛 request, CancellationToken cancellationToken) where T : 냂낳, new()
+        {
+            try
+            {
+                // Any reply that is not a JsonDocument yields default, which is null for this
+                // reference type.
+                return connectionManager.SendRequest(connectionKey, request, cancellationToken) is JsonDocument json
+                    ? json.Deserialize<T>()
+                    : default;
+
+            }
+            catch (Exception exception)
+            {
+                return new T
+                {
+                    Error = $"{a.n.냧()}{exception.GetFullMessageRecursive()}"
+                };
+            }
+        }
+
+        #endregion
+    }
+}

@@ -1,0 +1,21 @@
+#nullable  enable
+
+using HuobiGlobalFullVendor.API;
+using System.Net.Http;
+using Newtonsoft.Json;
+
+namespace 낣;
+
+/// <summary>
+/// Adds the per-currency entries to the base account fields; List stays null when the response has
+/// no list.
+/// </summary>
+class 낣낦 : 낰.낰낱
+{
+    #region Properties & indexers
+
+    [JsonProperty("list")]
+    public 낰.낰냓[]? List { get; set; }
+
+    #endregion
+}

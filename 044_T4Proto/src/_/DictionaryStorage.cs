@@ -1,0 +1,35 @@
+namespace 낷;
+
+/// <summary>
+/// Thread-safe keyed store where a later write under the same key replaces the earlier one.
+/// </summary>
+internal class DictionaryStorage<T0> : 낷냭<T0>
+{
+    protected readonly System.Collections.Concurrent.ConcurrentDictionary<string, T0> items;
+
+    public DictionaryStorage()
+    {
+        items = new System.Collections.Concurrent.ConcurrentDictionary<string, T0>();
+    }
+
+    public virtual bool 낿(string key, out T0 item)
+    {
+        return items.TryGetValue(key, out item);
+    }
+
+    public void 낿(string key, T0 item)
+    {
+        // The indexer overwrites, unlike OrderStorage, which keeps the first order added.
+        items[key] = item;
+    }
+
+    public bool 낒(string key, out T0 item)
+    {
+        return items.TryRemove(key, out item);
+    }
+
+    public virtual System.Collections.Generic.IList<T0> 낿()
+    {
+        return System.Linq.Enumerable.ToList(items.Values);
+    }
+}

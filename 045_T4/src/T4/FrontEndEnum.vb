@@ -1,0 +1,2 @@
+Namespace T4
+End Namespace

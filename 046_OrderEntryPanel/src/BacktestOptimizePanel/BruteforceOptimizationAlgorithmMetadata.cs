@@ -1,0 +1,13 @@
+namespace BacktestOptimizePanel;
+
+using System;
+
+public sealed class BruteforceOptimizationAlgorithmMetadata : OptimizationAlgorithmMetadata
+{
+	public override string Name => "Bruteforce";
+
+	internal override Type GetAlgorithmType()
+	{
+		return typeof(BruteforceOptimizationAlgorithm);
+	}
+}

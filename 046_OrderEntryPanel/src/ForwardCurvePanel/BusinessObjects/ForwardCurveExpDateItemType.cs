@@ -1,0 +1,10 @@
+using TradingPlatform.BusinessLayer;
+
+namespace ForwardCurvePanel.BusinessObjects
+{
+    public enum ForwardCurveExpDateItemType
+    {
+        Real,
+        Custom
+    }
+}

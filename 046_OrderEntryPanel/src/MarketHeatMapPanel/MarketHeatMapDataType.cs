@@ -1,0 +1,10 @@
+namespace MarketHeatMapPanel;
+
+/// <summary>
+/// Explicit values keep persisted settings stable if members are reordered.
+/// </summary>
+internal enum MarketHeatMapDataType
+{
+    Realtime = 0,
+    Historical = 1
+}

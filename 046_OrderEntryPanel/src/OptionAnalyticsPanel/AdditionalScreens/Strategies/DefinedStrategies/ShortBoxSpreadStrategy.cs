@@ -1,0 +1,50 @@
+using System.Collections.Generic;
+using System.IO;
+using TradingPlatform.BusinessLayer;
+
+namespace OptionAnalyticsPanel.AdditionalScreens.Strategies.DefinedStrategies
+{
+    /// <summary>
+    /// Four-leg arbitrage layout with sold and bought calls and puts, kept in the order of the
+    /// Definition text.
+    /// </summary>
+    class ShortBoxSpreadStrategy : OptionAnalyticsStrategyBase
+    {
+        public override string Name => "Short box spread";
+
+        public override string GroupName => ARBITRAGE_GROUP;
+
+        public override string RelativeImagePath => Path.Combine(RELATIVE_IMAGE_BASE_PATH, "shortBoxSpread.png");
+
+        public override string Description =>
+            "The short box is an arbitrage strategy that involves selling a bull call spread together with the " +
+            "corresponding bear put spread with the same strike prices and expiration dates. The short box is a " +
+            "strategy that is used when the spreads are overpriced with respect to their combined expiration value.";
+
+        /// <summary>
+        /// The bought call sits Offset above the base strike and the bought put Offset below it.
+        /// For example, with an Offset of 5 and a base of 100, the bought call is at 105 and the
+        /// bought put at 95.
+        /// </summary>
+        public override OptionStrategyStructure Structure => new()
+        {
+            Definition = "-1 Call strike X1, +1 Call strike X2, -1 Put strike X3, +1 Put strike X4",
+            Legs = new List<OptionStrategyStructureItem>
+            {
+                new() { Quantity=1, Side= Side.Sell, OptionType=OptionSymbolType.Call},
+                new() { Quantity=1, Side= Side.Buy, OptionType= OptionSymbolType.Call, ATMPriceOffset=Offset},
+                new() { Quantity=1, Side= Side.Sell, OptionType= OptionSymbolType.Put},
+                new() { Quantity=1, Side= Side.Buy, OptionType= OptionSymbolType.Put, ATMPriceOffset=-Offset}
+            },
+            Rule = new()
+            {
+                AllowedSymbolTypes = new[] { OptionSymbolType.Call, OptionSymbolType.Put },
+            }
+        };
+
+        /// <summary>
+        /// Returns a new instance with default state.
+        /// </summary>
+        public override OptionAnalyticsStrategyBase Clone() => new ShortBoxSpreadStrategy();
+    }
+}

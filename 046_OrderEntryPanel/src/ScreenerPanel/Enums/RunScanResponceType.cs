@@ -1,0 +1,11 @@
+namespace ScreenerPanel.Enums;
+
+/// <summary>
+/// Outcome of a scan request.
+/// </summary>
+internal enum RunScanResponceType
+{
+    Success,
+    TimeOut,
+    Failure
+}

@@ -1,0 +1,11 @@
+namespace SideBarPlugin.ViewControllers;
+
+/// <summary>
+/// HiddenDisplayed is separate from Hidden and Visible.
+/// </summary>
+public enum IconControllerVisibillity
+{
+    Visible,
+    Hidden,
+    HiddenDisplayed
+}

@@ -1,0 +1,9 @@
+namespace SymbolsLookupPlugin;
+
+/// <summary>
+/// Called after a tree node expands, for loading its children.
+/// </summary>
+internal interface IExpandActionNode
+{
+    void OnNodeExpanded();
+}

@@ -1,0 +1,771 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Linq;
+using System.Net.Http;
+using System.Net.Http.Json;
+using System.Text;
+using System.Text.Json;
+using System.Text.Json.Serialization;
+using System.Threading;
+using DeltaVendor.API.JsonConverters;
+using DeltaVendor.API.RequestBuilders;
+using StreamConnectionManager.Abstractions;
+using TradingPlatform.BusinessLayer;
+using 냎;
+
+namespace DeltaVendor.WebServer
+{
+    /// <summary>
+    /// Forwards REST responses and websocket messages to the platform, and keeps one subscription
+    /// record per symbol so that each stream is opened and closed only once.
+    /// </summary>
+    internal class DeltaMarketClient : 냶.냶나
+    {
+        internal event 냶.냶낵 TradeReceived;
+
+        internal event 냶.냶났 QuoteReceived;
+
+        internal event 냶.냶낡 MarkPriceReceived;
+
+        internal event 냶.냶낲 SpotPriceReceived;
+
+        internal event 냶.냶낕 TickerReceived;
+
+        internal event 냶.냶낢 OrderBookSnapshotReceived;
+
+        internal event 냶.냶낢 OrderBookUpdateReceived;
+
+        private readonly 냶.냶낾 settings;
+
+        private readonly HttpClient httpClient;
+
+        private readonly IDictionary<냶.냶냙, 냶.냶냾> subscriptionsBySymbol;
+
+        private readonly IDictionary<string, 냶.냶냾> subscriptionsByStream;
+
+        private readonly 냶.냶넅 streamListener;
+
+        private IStreamConnectionManager streamConnectionManager;
+
+        protected readonly JsonSerializerOptions jsonOptions;
+
+        private bool isConnected;
+
+        private TimeSpan? roundTripTime;
+
+        private string lastErrorMessage;
+
+        internal string ConnectionName
+        {
+            get
+            {
+                return this.settings.ConnectionName;
+            }
+        }
+
+        public bool IsConnected
+        {
+            get
+            {
+                return this.isConnected;
+            }
+            protected set
+            {
+                this.isConnected = value;
+            }
+        }
+
+        public virtual TimeSpan? PingTime
+        {
+            get
+            {
+                return this.streamConnectionManager.Ping;
+            }
+        }
+
+        public TimeSpan? RoundTripTime
+        {
+            get
+            {
+                return this.roundTripTime;
+            }
+            protected set
+            {
+                this.roundTripTime = value;
+            }
+        }
+
+        internal string LastErrorMessage
+        {
+            get
+            {
+                return this.lastErrorMessage;
+            }
+            private set
+            {
+                this.lastErrorMessage = value;
+            }
+        }
+
+        public DeltaMarketClient(냶.냶낾 connectionSettings)
+        {
+            this.settings = connectionSettings;
+            this.httpClient = new HttpClient();
+            this.httpClient.DefaultRequestHeaders.Add(a.x.낒났(), a.x.낒낡());
+            this.subscriptionsBySymbol = new Dictionary<냶.냶냙, 냶.냶냾>();
+            this.subscriptionsByStream = new Dictionary<string, 냶.냶냾>();
+            this.streamListener = new 냶.냶넅(this.settings.ConnectionName + a.x.낒낲(), this.settings.Ws);
+            // Numbers may be read from JSON strings and are written as strings. Null members are
+            // omitted when writing. The custom converters handle the nullable, identifier, boolean
+            // and date fields in this exchange's payloads.
+            this.jsonOptions = new JsonSerializerOptions();
+            this.jsonOptions.IncludeFields = true;
+            this.jsonOptions.NumberHandling = JsonNumberHandling.AllowReadingFromString | JsonNumberHandling.WriteAsString | JsonNumberHandling.AllowNamedFloatingPointLiterals;
+            this.jsonOptions.DefaultIgnoreCondition = JsonIgnoreCondition.WhenWritingNull;
+
+            this.jsonOptions.Converters.AddRange(new JsonConverter[] {
+                        new NullableDoubleJsonConverter(),
+                        new NullableLongJsonConverter(),
+                        new DeltaIdentifierJsonConverter(),
+                        new BoolJsonConverter(),
+                        new NullableDateTimeJsonConverter()});
+        }
+
+        /// <summary>
+        /// Does not wait for the socket. Success only means no error has been recorded through the
+        /// reply handler below, which sets LastErrorMessage.
+        /// </summary>
+        internal virtual bool Connect(CancellationToken cancellationToken, out string error)
+        {
+            this.streamConnectionManager = StreamConnectionManager.StreamConnectionManagerFactory.RegisterListener(this.streamListener, new StreamConnectionManager.Models.StreamConnectionManagerConfig()
+            {
+                Endpoint = this.settings.Ws,
+                Limits = new StreamConnectionManager.Models.StreamConnectionManagerLimits(10, 100, 200),
+                PingPeriod = TimeSpan.FromSeconds(30),
+                IsReconnectionAllowedPredicate = (key) => true,
+                StreamAdapterFactory = this.CreateStreamAdapter
+            });
+            this.streamListener.낿(this.OnStreamMessage);
+            this.streamConnectionManager.Error += this.OnStreamError;
+            this.streamConnectionManager.Log += this.OnStreamLog;
+            this.streamConnectionManager.StreamConnectionDisconnected += this.OnStreamDisconnected;
+            this.IsConnected = string.IsNullOrEmpty(this.LastErrorMessage);
+            error = this.LastErrorMessage;
+            return this.IsConnected;
+        }
+
+        /// <summary>
+        /// The stream map is cleared first so that messages arriving during teardown are dropped.
+        /// Subscription records are released before the event handlers and the listener are
+        /// detached.
+        /// </summary>
+        internal virtual void Disconnect()
+        {
+            this.IsConnected = false;
+            IDictionary<string, 냶.냶냾> accessor = this.subscriptionsByStream;
+
+            if (accessor != null)
+            {
+                accessor.Clear();
+            }
+            if (this.subscriptionsBySymbol != null)
+            {
+                foreach (냶.냶냾 item in this.subscriptionsBySymbol.Values)
+                {
+                    item.낿();
+                }
+                this.subscriptionsBySymbol.Clear();
+            }
+            if (this.streamConnectionManager != null)
+            {
+                this.streamConnectionManager.Error -= this.OnStreamError;
+                this.streamConnectionManager.Log -= this.OnStreamLog;
+                this.streamConnectionManager.StreamConnectionDisconnected -= this.OnStreamDisconnected;
+            }
+            if (this.streamListener != null)
+            {
+                this.streamListener.낒(this.OnStreamMessage);
+                StreamConnectionManager.StreamConnectionManagerFactory.UnregisterListener(this.streamListener);
+            }
+        }
+
+        internal 냎낰[] GetProducts(CancellationToken cancellationToken, out string error)
+        {
+            // Products come in pages of this size through LoadAllPages.
+            int pageSize = 5000;
+            return this.LoadAllPages<냎낰>(after =>
+            {
+                using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낮()).낿(a.x.낭낿(), (long)pageSize))
+                {
+                    if (after != null)
+                    {
+                        request.낿(a.x.낭낒(), after);
+                    }
+                    // Round-trip timing is off here so that bulk paging does not overwrite
+                    // RoundTripTime.
+                    return this.SendGetRequest<냎낰[]>(request, cancellationToken, false);
+                }
+            }, cancellationToken, out error, null);
+        }
+
+        internal 냶.냶낝[] GetAssets(CancellationToken cancellationToken, out string error)
+        {
+            using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낕()))
+            {
+                냎낒<냶.냶낝[]> response = this.SendGetRequest<냶.냶낝[]>(request, cancellationToken);
+                error = response.FormattedError;
+                // A failed or empty response gives an empty array, with the reason in error.
+                return response.Result ?? Array.Empty<냶.냶낝>();
+            }
+        }
+
+        /// <summary>
+        /// Null contractTypes sends no filter. Otherwise the types are joined with commas into one
+        /// query value.
+        /// </summary>
+        internal 냶.냶냓[] GetTickers(냶.냶냝[] contractTypes, CancellationToken cancellationToken, out string error)
+        {
+            using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낢()))
+            {
+                if (contractTypes != null)
+                {
+                    request.낿(a.x.낒낶(), string.Join(',', from x in contractTypes
+                                              select 냶.냶낓.낿(x)));
+                }
+                냎낒<냶.냶냓[]> response = this.SendGetRequest<냶.냶냓[]>(request, cancellationToken);
+                error = response.FormattedError;
+                return response.Result ?? Array.Empty<냶.냶냓>();
+            }
+        }
+
+        internal 냶.냶넂[] GetContractTickers(CancellationToken cancellationToken, out string error)
+        {
+            // Limited to a single contract type.
+            using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낢()).낿(a.x.낒낶(), 냶.냶낓.낿(냶.냶냝.냇낼)))
+            {
+                냎낒<냶.냶넂[]> response = this.SendGetRequest<냶.냶넂[]>(request, cancellationToken);
+                error = response.FormattedError;
+                return response.Result ?? Array.Empty<냶.냶넂>();
+            }
+        }
+
+        /// <summary>
+        /// Requests candles for the range and keeps paging while a page returns the full limit of
+        /// 2000. The price type picks a symbol prefix. The result is sorted ascending. On
+        /// cancellation or failure, whatever was gathered is returned, with the last error.
+        /// </summary>
+        internal 냶.냶내[] GetCandles(냶.냶냙 symbol, 냶.냶냠 resolution, 냶.냶낔 priceType, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
+        {
+            error = null;
+            DateTime dateTime = from;
+            DateTime dateTime1 = to;
+            List<냶.냶내> candles = new List<냶.냶내>();
+            int limit = 2000;
+            while (!cancellationToken.IsCancellationRequested)
+            {
+                string str;
+                switch (priceType)
+                {
+                    case 냶.냶낔.넁냭:
+                        {
+                            str = string.Concat(a.x.낒낾(), symbol.SymbolName);
+                            break;
+                        }
+                    case 냶.냶낔.넁너:
+                        {
+                            str = string.Concat(a.x.낒낓(), symbol.SymbolName);
+                            break;
+                        }
+                    case 냶.냶낔.넁난:
+                        {
+                            str = string.Concat(a.x.낒낻(), symbol.SymbolName);
+                            break;
+                        }
+                    // Any other price type uses the bare symbol name.
+                    case 냶.냶낔.넁낤:
+                    default:
+                        {
+                            str = symbol.SymbolName;
+                            break;
+                        }
+                }
+                using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒냐()).낿(a.x.낒냝(), resolution.GetEnumMember()).낿(a.x.낒냜(), str).낿(a.x.낒냻(), dateTime.ToUnixSeconds()).낿(a.x.낒냁(), dateTime1.ToUnixSeconds()))
+                {
+                    냎낒<냶.냶내[]> result = this.SendGetRequest<냶.냶내[]>(request, cancellationToken);
+                    error = result.FormattedError;
+                    if (!result.IsSuccess || result.Result.Length == 0)
+                    {
+                        break;
+                    }
+                    candles.AddRange(result.Result);
+                    // A page shorter than the limit means the range is exhausted.
+                    if (result.Result.Length < limit)
+                    {
+                        break;
+                    }
+                    dateTime = result.Result[0].Time;
+                    if (dateTime >= dateTime1)
+                    {
+                        break;
+                    }
+                }
+            }
+            if (candles.Count > 0)
+            {
+                // Pages are concatenated as received, so sorting puts the final array in order.
+                candles.Sort((left, right) => left.넏냱.CompareTo(right.넏냱));
+            }
+            return candles.ToArray();
+        }
+
+        internal 냶.냶냷[] GetTrades(냶.냶냙 symbol, CancellationToken cancellationToken, out string error)
+        {
+            using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, new[] {
+                            a.x.낒냱(), symbol.SymbolName}))
+            {
+                냎낒<냶.냶냷[]> response = this.SendGetRequest<냶.냶냷[]>(request, cancellationToken);
+                error = response.FormattedError;
+                return response.Result ?? Array.Empty<냶.냶냷>();
+            }
+        }
+
+        internal void SubscribeTicker(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냠(), true);
+        }
+
+        internal void UnsubscribeTicker(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냠(), false);
+        }
+
+        internal void SubscribeTrades(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒낔(), true);
+        }
+
+        internal void UnsubscribeTrades(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒낔(), false);
+        }
+
+        internal void SubscribeOrderBook(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냩(), true);
+        }
+
+        internal void UnsubscribeOrderBook(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냩(), false);
+        }
+
+        internal void SubscribeQuotes(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냗(), true);
+        }
+
+        internal void UnsubscribeQuotes(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냗(), false);
+        }
+
+        internal void SubscribeMarkPrice(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냿(), true);
+        }
+
+        internal void UnsubscribeMarkPrice(냶.냶냙 symbol)
+        {
+            this.UpdateSubscription(symbol, a.x.낒냿(), false);
+        }
+
+        /// <summary>
+        /// Counts how many callers hold each channel per symbol. The stream manager is told to
+        /// subscribe only when a channel is first taken, and to unsubscribe only when its last
+        /// holder releases it. A symbol's first main subscription also opens the inner channel by
+        /// calling itself with isInner set, and its last one closes that channel the same way.
+        /// </summary>
+        private void UpdateSubscription(냶.냶냙 symbol, string channel, bool subscribe, bool isInner = false)
+        {
+            bool sendRequest;
+            bool updateMain;
+            string str;
+            str = 냎낣.낿(symbol.SymbolName, channel);
+            // Mark price streams get the same prefix as the first price type uses in GetCandles.
+            if (channel == a.x.낒냿())
+            {
+                str = string.Concat(a.x.낒낾(), str);
+            }
+            StreamConnectionManager.Models.StreamMetadata metadata = new StreamConnectionManager.Models.StreamMetadata();
+            metadata.Name = str;
+            metadata.Topic = channel;
+            if (subscribe)
+            {
+                냶.냶냾 subscription;
+                if (!this.subscriptionsBySymbol.TryGetValue(symbol, out subscription))
+                {
+                    subscription = new 냶.냶냾(symbol);
+                    this.subscriptionsBySymbol[symbol] = subscription;
+                }
+                // Read before the channel is added, so only the first main subscription for a
+                // symbol sets this flag and opens the inner channel.
+                updateMain = !isInner && !subscription.HasMainSubscription;
+                // True only when the channel was not held before this call.
+                sendRequest = !subscription.낿(channel);
+                subscription.낿(metadata, isInner);
+                // The stream name is what OnStreamMessage looks up, so it must be registered
+                // before messages for it can arrive.
+                this.subscriptionsByStream[metadata.Name] = subscription;
+            }
+            else
+            {
+                냶.냶냾 subscription;
+                if (!this.subscriptionsBySymbol.TryGetValue(symbol, out subscription))
+                {
+                    // Unsubscribing a symbol that was never subscribed does nothing.
+                    return;
+                }
+                subscription.낒(metadata, isInner);
+                this.subscriptionsByStream.Remove(metadata.Name);
+                // Read after the removal, so only the last main release for a symbol closes the
+                // inner channel.
+                updateMain = !isInner && !subscription.HasMainSubscription;
+                // True only when no holder of the channel remains after this removal.
+                sendRequest = !subscription.낿(channel);
+                if (!subscription.HasMainSubscription && !subscription.HasInnerSubscription)
+                {
+                    // The record is dropped and released once neither main nor inner channels
+                    // remain.
+                    this.subscriptionsBySymbol.Remove(symbol);
+                    subscription.낿();
+                }
+            }
+            if (sendRequest)
+            {
+                StreamConnectionManager.Models.StreamMetadata[] streamMetadataArray = new StreamConnectionManager.Models.StreamMetadata[] { metadata };
+                if (subscribe)
+                {
+                    this.streamConnectionManager.Subscribe(this.streamListener, streamMetadataArray, default(Action));
+                }
+                else
+                {
+                    this.streamConnectionManager.Unsubscribe(this.streamListener, streamMetadataArray, default(Action));
+                }
+            }
+            if (updateMain)
+            {
+                this.UpdateSubscription(symbol, a.x.낒낫(), subscribe, true);
+            }
+        }
+
+        /// <summary>
+        /// A disconnect without an error always marks the client disconnected. With an error, only
+        /// IsCritical set to false keeps the connection state; true or null clears it.
+        /// </summary>
+        protected void OnStreamDisconnected(object sender, StreamConnectionManager.Models.StreamConnectionEventArgs args)
+        {
+            if (args.Error == null)
+            {
+                TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(string.Concat(a.x.낒넊(), sender, a.x.낒냃()), this.settings.ConnectionName, TradingPlatform.BusinessLayer.LoggingLevel.Trading, null);
+                this.IsConnected = false;
+                return;
+            }
+            StringBuilder builder = new StringBuilder();
+            if (args.Error.Code.HasValue)
+            {
+                builder.Append('[').Append((object)args.Error.Code).Append(']').Append(' ');
+            }
+            if (args.Error.IsCritical == true)
+            {
+                builder.Append(a.x.낒냒()).Append(' ');
+            }
+            if (sender != null)
+            {
+                builder.Append('(').Append(sender).Append(')').Append(' ');
+            }
+            if (string.IsNullOrEmpty(args.Error.Text) == false)
+            {
+                builder.Append(args.Error.Text).Append(' ');
+            }
+            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(builder.ToString(), TradingPlatform.BusinessLayer.LoggingLevel.System, this.settings.ConnectionName);
+            // Only an explicit non-critical error leaves IsConnected unchanged.
+            if (args.Error.IsCritical == false)
+            {
+                return;
+            }
+            this.IsConnected = false;
+        }
+
+        protected void OnStreamLog(object sender, StreamConnectionManager.Models.StreamConnectionEventArgs args)
+        {
+            // Empty log text is skipped.
+            if (string.IsNullOrEmpty(args.Text))
+            {
+                return;
+            }
+            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(args.Text, TradingPlatform.BusinessLayer.LoggingLevel.Trading, this.settings.ConnectionName);
+        }
+
+        /// <summary>
+        /// Same formatting as OnStreamDisconnected, except that the critical marker is followed by
+        /// no space and a null Error only logs.
+        /// </summary>
+        protected void OnStreamError(object sender, StreamConnectionManager.Models.StreamConnectionEventArgs args)
+        {
+            if (args.Error == null)
+            {
+                TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(string.Concat(a.x.낒넇(), sender, a.x.낟()), TradingPlatform.BusinessLayer.LoggingLevel.Trading, this.settings.ConnectionName);
+                return;
+            }
+            StringBuilder builder = new StringBuilder();
+            if (args.Error.Code.HasValue)
+            {
+                builder.Append('[').Append((object)args.Error.Code).Append(']').Append(' ');
+            }
+            if (args.Error.IsCritical == true)
+            {
+                builder.Append(a.x.낒냒());
+            }
+            if (sender != null)
+            {
+                builder.Append('(').Append(sender).Append(')').Append(' ');
+            }
+            if (string.IsNullOrEmpty(args.Error.Text) == false)
+            {
+                builder.Append(args.Error.Text).Append(' ');
+            }
+            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(builder.ToString(), TradingPlatform.BusinessLayer.LoggingLevel.System, this.settings.ConnectionName);
+            if (args.Error.IsCritical == false)
+            {
+                return;
+            }
+            this.IsConnected = false;
+        }
+
+        /// <summary>
+        /// Messages for streams missing from subscriptionsByStream are dropped. After Disconnect
+        /// clears that map, late messages are ignored.
+        /// </summary>
+        private void OnStreamMessage(StreamConnectionManager.Models.StreamMetadata metadata, object message)
+        {
+            냶.냶냾 subscription;
+            if (!this.subscriptionsByStream.TryGetValue(metadata.Name, out subscription))
+            {
+                return;
+            }
+            냶.냶냷 trade = message as 냶.냶냷;
+            if (trade != null)
+            {
+                this.TradeReceived?.Invoke(subscription.Symbol, trade);
+                return;
+            }
+            냶.냶낪 quote = message as 냶.냶낪;
+            if (quote != null)
+            {
+                // Quotes, spot prices and tickers are raised only when the subscription's check
+                // accepts them. The other message kinds are always forwarded.
+                if (subscription.낿(quote))
+                {
+                    this.QuoteReceived?.Invoke(subscription.Symbol, quote);
+                }
+                return;
+            }
+            냶.냶낯 markPrice = message as 냶.냶낯;
+            if (markPrice != null)
+            {
+                this.MarkPriceReceived?.Invoke(subscription.Symbol, markPrice);
+                return;
+            }
+            냶.냶낱 spotPrice = message as 냶.냶낱;
+            if (spotPrice != null)
+            {
+                if (subscription.낿(spotPrice))
+                {
+                    this.SpotPriceReceived?.Invoke(subscription.Symbol, spotPrice);
+                }
+                return;
+            }
+            냶.냶냊 orderBook = message as 냶.냶냊;
+            if (orderBook != null)
+            {
+                if (orderBook.IsSnapshot)
+                {
+                    this.OrderBookSnapshotReceived?.Invoke(subscription.Symbol, orderBook);
+                }
+                else
+                {
+                    this.OrderBookUpdateReceived?.Invoke(subscription.Symbol, orderBook);
+                }
+                return;
+            }
+            냶.냶냓 ticker = message as 냶.냶냓;
+            if (ticker != null)
+            {
+                // Read before the call below, which may store this ticker as LastTicker, so
+                // listeners can tell the first ticker from later ones.
+                bool isFirst = subscription.LastTicker == null;
+                if (subscription.낿(ticker))
+                {
+                    this.TickerReceived?.Invoke(subscription.Symbol, ticker, isFirst);
+                }
+            }
+        }
+
+        protected 냎낒<T> SendGetRequest<T>(DeltaPublicRequestBuilder request, CancellationToken cancellationToken, bool measureRoundTrip = true)
+        {
+            return this.ExecuteRequest<냎낒<T>>(() => this.httpClient.GetAsync(request.UrlAndQuery, HttpCompletionOption.ResponseHeadersRead, cancellationToken)?.Result, cancellationToken, measureRoundTrip);
+        }
+
+        /// <summary>
+        /// Never throws on request failure. Success, an HTTP error or an exception each come back
+        /// as a T, with the reason in FormattedError. When the token is cancelled, the result is a
+        /// plain new T with no error text.
+        /// </summary>
+        protected T ExecuteRequest<T>(Func<HttpResponseMessage> sendRequest, CancellationToken cancellationToken, bool measureRoundTrip = true)
+        where T : 냶.냶넃, new()
+        {
+            T Result;
+            HttpResponseMessage response = null;
+            try
+            {
+                // With ResponseHeadersRead the time covers the request up to the headers, not
+                // reading the body.
+                System.Diagnostics.Stopwatch stopwatch = (measureRoundTrip) ? System.Diagnostics.Stopwatch.StartNew() : null;
+                if (sendRequest != null)
+                {
+                    response = sendRequest();
+                }
+                if (stopwatch != null)
+                {
+                    stopwatch.Stop();
+                    this.RoundTripTime = stopwatch.Elapsed;
+                }
+                if (response.IsSuccessStatusCode)
+                {
+                    Result = response.Content.ReadFromJsonAsync<T>(this.jsonOptions, cancellationToken).Result;
+                }
+                else
+                {
+                    // The server's error body is used when present, otherwise the response line,
+                    // so the caller gets some error text either way.
+                    string content = response.Content?.ReadAsStringAsync(cancellationToken).Result;
+                    if (string.IsNullOrEmpty(content) == false)
+                    {
+                        Result = new T
+                        {
+                            FormattedError = content
+                        };
+                    }
+                    else
+                    {
+                        Result = new T
+                        {
+                            FormattedError = response.ToString()
+                        };
+                    }
+                }
+            }
+            catch (Exception exception)
+            {
+                // Exceptions caused by cancellation are not reported as errors.
+                if (cancellationToken.IsCancellationRequested)
+                {
+                    Result = new T();
+                }
+                else
+                {
+                    string content = response?.Content?.ReadAsStringAsync(cancellationToken).Result;
+                    if (string.IsNullOrEmpty(content) == false)
+                    {
+                        Result = new T
+                        {
+                            FormattedError = content
+                        };
+                    }
+                    else
+                    {
+                        Result = new T
+                        {
+                            FormattedError = a.x.낒냾() + exception.GetFullMessageRecursive()
+                        };
+                    }
+                }
+            }
+            finally
+            {
+                // Disposed on every path, including after the error body has been read.
+                response?.Dispose();
+            }
+            return Result;
+        }
+
+        /// <summary>
+        /// Any reply passed here marks the client disconnected and records a fixed error message,
+        /// which Connect then reports.
+        /// </summary>
+        public void 낿(냶.냶넍 reply)
+        {
+            this.LastErrorMessage = a.x.낒낖();
+            this.IsConnected = false;
+        }
+
+        /// <summary>
+        /// Calls loadPage with the previous page's After cursor until Meta.Total items have been
+        /// gathered, a page is empty or missing, or the token is cancelled. error keeps only the
+        /// last page's FormattedError.
+        /// </summary>
+        protected T[] LoadAllPages<T>(Func<string, 냎낒<T[]>> loadPage, CancellationToken cancellationToken, out string error, Action<float> progress = default(Action<float>))
+        {
+            error = null;
+            List<T> items = new List<T>();
+            bool hasMore = true;
+            string after = null;
+            while (hasMore && !cancellationToken.IsCancellationRequested)
+            {
+                냎낒<T[]> page = loadPage(after);
+                if (cancellationToken.IsCancellationRequested || page == null)
+                {
+                    break;
+                }
+                error = page.FormattedError;
+                if (page.Result == null || page.Result.Length == 0)
+                {
+                    break;
+                }
+                foreach (T item in page.Result)
+                {
+                    items.Add(item);
+                }
+                if (page.Meta != null)
+                {
+                    // Example: Total 12000, pages of 5000. After page 2 the count is 10000, so
+                    // another page is fetched and progress reports 83. After page 3 the count is
+                    // 12000 and the loop stops at 100.
+                    hasMore = page.Meta.Total > items.Count;
+                    after = page.Meta.After;
+                    int percent = items.Count * 100 / page.Meta.Total;
+                    if (progress != null)
+                    {
+                        progress((float)percent);
+                    }
+                }
+                else
+                {
+                    // A page without Meta is treated as the only page.
+                    hasMore = false;
+                }
+            }
+            return items.ToArray();
+        }
+
+        /// <summary>
+        /// Each adapter shares these JSON options and passes this client as the reply target for
+        /// its 낿 handler.
+        /// </summary>
+        private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateStreamAdapter(string name)
+        {
+            return new 냎낣(this.jsonOptions, this, this.settings.ConnectionName);
+        }
+    }
+}

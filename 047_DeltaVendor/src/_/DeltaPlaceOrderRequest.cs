@@ -1,0 +1,279 @@
+using 냶;
+
+namespace 냶;
+
+/// <summary>
+/// Mutable holder for one order request. Every field except the symbol is nullable so that an unset
+/// value can be told apart from zero or false.
+/// </summary>
+internal class DeltaPlaceOrderRequest
+{
+	private readonly 냶냙 _symbol;
+
+	private double? _limitPrice;
+
+	private double? _size;
+
+	private 냶냩? _side;
+
+	private 냶냿? _orderType;
+
+	private 냶낫? _stopOrderType;
+
+	private double? _stopPrice;
+
+	private double? _trailAmount;
+
+	private 냶넊? _timeInForce;
+
+	private bool? _isPostOnly;
+
+	private bool? _closeOnTrigger;
+
+	private bool? _reduceOnly;
+
+	private string _clientOrderId;
+
+	private double? _takeProfitPrice;
+
+	private double? _stopLossPrice;
+
+	internal 냶냙 Symbol => _symbol;
+
+	internal double? LimitPrice
+	{
+		get
+		{
+			return _limitPrice;
+		}
+		set
+		{
+			_limitPrice = value;
+		}
+	}
+
+	internal double? Size
+	{
+		get
+		{
+			return _size;
+		}
+		set
+		{
+			_size = value;
+		}
+	}
+
+	internal 냶냩? Side
+	{
+		get
+		{
+			return _side;
+		}
+		set
+		{
+			_side = value;
+		}
+	}
+
+	internal 냶냿? OrderType
+	{
+		get
+		{
+			return _orderType;
+		}
+		set
+		{
+			_orderType = value;
+		}
+	}
+
+	internal 냶낫? StopOrderType
+	{
+		get
+		{
+			return _stopOrderType;
+		}
+		set
+		{
+			_stopOrderType = value;
+		}
+	}
+
+	internal double? StopPrice
+	{
+		get
+		{
+			return _stopPrice;
+		}
+		set
+		{
+			_stopPrice = value;
+		}
+	}
+
+	internal double? TrailAmount
+	{
+		get
+		{
+			return _trailAmount;
+		}
+		set
+		{
+			_trailAmount = value;
+		}
+	}
+
+	internal 냶넊? TimeInForce
+	{
+		get
+		{
+			return _timeInForce;
+		}
+		set
+		{
+			_timeInForce = value;
+		}
+	}
+
+	internal bool? IsPostOnly
+	{
+		get
+		{
+			return _isPostOnly;
+		}
+		set
+		{
+			_isPostOnly = value;
+		}
+	}
+
+	internal bool? CloseOnTrigger
+	{
+		get
+		{
+			return _closeOnTrigger;
+		}
+		set
+		{
+			_closeOnTrigger = value;
+		}
+	}
+
+	internal bool? ReduceOnly
+	{
+		get
+		{
+			return _reduceOnly;
+		}
+		set
+		{
+			_reduceOnly = value;
+		}
+	}
+
+	internal string ClientOrderId
+	{
+		get
+		{
+			return _clientOrderId;
+		}
+		set
+		{
+			_clientOrderId = value;
+		}
+	}
+
+	internal double? TakeProfitPrice
+	{
+		get
+		{
+			return _takeProfitPrice;
+		}
+		set
+		{
+			_takeProfitPrice = value;
+		}
+	}
+
+	internal double? StopLossPrice
+	{
+		get
+		{
+			return _stopLossPrice;
+		}
+		set
+		{
+			_stopLossPrice = value;
+		}
+	}
+
+	public DeltaPlaceOrderRequest(냶냙 symbol)
+	{
+		_symbol = symbol;
+	}
+
+	/// <summary>
+	/// Market order: no limit price and no time-in-force are set, so both stay null.
+	/// </summary>
+	internal static DeltaPlaceOrderRequest CreateMarket(냶냙 symbol, double size, 냶냩 side)
+	{
+		return new DeltaPlaceOrderRequest(symbol)
+		{
+			Side = side,
+			Size = size,
+			OrderType = 냶냿.넁넄
+		};
+	}
+
+	/// <summary>
+	/// Limit order: the limit price and time-in-force are both required here.
+	/// </summary>
+	internal static DeltaPlaceOrderRequest CreateLimit(냶냙 symbol, double size, double limitPrice, 냶냩 side, 냶넊 timeInForce)
+	{
+		return new DeltaPlaceOrderRequest(symbol)
+		{
+			Side = side,
+			Size = size,
+			OrderType = 냶냿.넁냼,
+			LimitPrice = limitPrice,
+			TimeInForce = timeInForce
+		};
+	}
+
+	/// <summary>
+	/// Stop-market uses the same order type as CreateMarket and adds the stop type and trigger
+	/// price. The result differs from a plain market order only through StopOrderType and
+	/// StopPrice.
+	/// </summary>
+	internal static DeltaPlaceOrderRequest CreateStopMarket(냶냙 symbol, double size, double stopPrice, 냶냩 side, 냶넊 timeInForce)
+	{
+		return new DeltaPlaceOrderRequest(symbol)
+		{
+			Side = side,
+			Size = size,
+			OrderType = 냶냿.넁넄,
+			StopOrderType = 냶낫.넁냴,
+			StopPrice = stopPrice,
+			TimeInForce = timeInForce
+		};
+	}
+
+	/// <summary>
+	/// Stop-limit combines the limit order type with the stop type, so it carries both StopPrice
+	/// (the trigger) and LimitPrice.
+	/// </summary>
+	internal static DeltaPlaceOrderRequest CreateStopLimit(냶냙 symbol, double size, double stopPrice, double limitPrice, 냶냩 side, 냶넊 timeInForce)
+	{
+		return new DeltaPlaceOrderRequest(symbol)
+		{
+			Side = side,
+			Size = size,
+			OrderType = 냶냿.넁냼,
+			StopOrderType = 냶낫.넁냴,
+			StopPrice = stopPrice,
+			LimitPrice = limitPrice,
+			TimeInForce = timeInForce
+		};
+	}
+}

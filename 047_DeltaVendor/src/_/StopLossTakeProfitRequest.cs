@@ -1,0 +1,53 @@
+namespace 냶;
+internal sealed class StopLossTakeProfitRequest
+{
+    private readonly 냶냙 symbol;
+    private StopLossTakeProfitRequest.TriggerOrder stopLoss;
+    private StopLossTakeProfitRequest.TriggerOrder takeProfit;
+    public 냶냙 Symbol => symbol;
+    public StopLossTakeProfitRequest.TriggerOrder StopLoss
+    {
+        get => stopLoss;
+        private set => stopLoss = value;
+    }
+    public StopLossTakeProfitRequest.TriggerOrder TakeProfit
+    {
+        get => takeProfit;
+        private set => takeProfit = value;
+    }
+    public StopLossTakeProfitRequest(냶냙 symbol)
+    {
+        this.symbol = symbol;
+    }
+
+    /// <summary>
+    /// Reuses the existing trigger order if there is one, so calling it again only moves the price.
+    /// Any TrailAmount already set stays in place.
+    /// </summary>
+    internal void SetStopLoss(double price)
+    {
+        StopLoss ??= new StopLossTakeProfitRequest.TriggerOrder();
+
+        StopLoss.StopPrice = price;
+        // Both stop loss and take profit always use the same order type here; only the price tells
+        // them apart.
+        StopLoss.OrderType = 냶냿.넁넄;
+    }
+    internal void SetTakeProfit(double price)
+    {
+        TakeProfit ??= new StopLossTakeProfitRequest.TriggerOrder();
+
+        TakeProfit.StopPrice = price;
+        TakeProfit.OrderType = 냶냿.넁넄;
+    }
+
+    internal class TriggerOrder
+    {
+        private 냶냿 orderType;
+        private double stopPrice;
+        private double trailAmount;
+        public 냶냿 OrderType { get => orderType; set => orderType = value; }
+        public double StopPrice { get => stopPrice; set => stopPrice = value; }
+        public double TrailAmount { get => trailAmount; set => trailAmount = value; }
+    }
+}

@@ -1,0 +1,14 @@
+using System.Collections.Generic;
+using Newtonsoft.Json;
+using 낭;
+
+namespace BellaVio.Internal {
+    /// <summary>
+    /// Group names list.
+    /// </summary>
+    internal class GroupsResponse : 낭냿 {
+
+        [JsonProperty("GROUPS")]
+        public IList<string> Groups { get; set; }
+    }
+}

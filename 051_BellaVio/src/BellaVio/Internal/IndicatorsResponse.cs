@@ -1,0 +1,14 @@
+using System.Collections.Generic;
+using Newtonsoft.Json;
+using 낭;
+
+namespace BellaVio.Internal {
+    /// <summary>
+    /// Indicator list, with the item type given by the caller.
+    /// </summary>
+    internal class IndicatorsResponse<TIndicator> : 낭냿 {
+
+        [JsonProperty("INDICATORS")]
+        public IList<TIndicator> Indicators { get; set; }
+    }
+}

@@ -1,0 +1,19 @@
+using Newtonsoft.Json;
+using 낭;
+
+namespace BellaVio.Internal {
+    /// <summary>
+    /// Trades, quotes and depth updates. Any array may be null.
+    /// </summary>
+    internal class MarketDataResponse : 낭냿 {
+
+        [JsonProperty("TRADES")]
+        public 낭넊[] Trades { get; set; }
+
+        [JsonProperty("QUOTES")]
+        public 낭낫[] Quotes { get; set; }
+
+        [JsonProperty("DEPTHS")]
+        public 낭넁[] Depths { get; set; }
+    }
+}

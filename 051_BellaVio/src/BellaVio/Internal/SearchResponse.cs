@@ -1,0 +1,13 @@
+using Newtonsoft.Json;
+using 낭;
+
+namespace BellaVio.Internal {
+    /// <summary>
+    /// Wraps search results.
+    /// </summary>
+    internal class SearchResponse : 낭냿 {
+
+        [JsonProperty("SEARCH_RESULTS")]
+        public SearchResult SearchResult { get; set; }
+    }
+}

@@ -1,0 +1,14 @@
+using System.Collections.Generic;
+using Newtonsoft.Json;
+using 낭;
+
+namespace BellaVio.Internal {
+    /// <summary>
+    /// Symbol list entries.
+    /// </summary>
+    internal class SymbolListResponse : 낭냿 {
+
+        [JsonProperty("SYMBOLS")]
+        public IList<넌.넌냀> Symbols { get; set; }
+    }
+}

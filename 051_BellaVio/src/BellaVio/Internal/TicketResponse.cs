@@ -1,0 +1,13 @@
+using Newtonsoft.Json;
+using 낭;
+
+namespace BellaVio.Internal {
+    /// <summary>
+    /// Carries a single ticket string.
+    /// </summary>
+    internal class TicketResponse : 낭냿 {
+
+        [JsonProperty("TICKET")]
+        public string Ticket { get; set; }
+    }
+}

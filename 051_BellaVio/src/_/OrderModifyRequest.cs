@@ -1,0 +1,88 @@
+using System.Collections.Generic;
+using TradingPlatform.BusinessLayer;
+using 낭;
+using a;
+
+namespace 넌;
+
+internal class OrderModifyRequest : 낭냙
+{
+	public OrderModifyRequest(낭냝 order)
+		: base(order)
+	{
+	}
+
+	/// <summary>
+	/// Each change is a two-part id plus value, appended after the base parameters. Only fields
+	/// with a value are added, so unset fields are not sent.
+	/// </summary>
+	protected override IList<낭냆> 낒(낭냝 order)
+	{
+		IList<낭냆> parameters = base.낒(order);
+		double? price = order.Price;
+		if (price.HasValue)
+		{
+			parameters.Add(new 낭냆
+			{
+				ParamId = new string[2]
+				{
+					v.낭낾(),
+					v.낭낡()
+				},
+				Value = 낭냮.낿(price.Value)
+			});
+		}
+		// The same local is reused for the trigger price and later the quantity.
+		price = order.TriggerPrice;
+		if (price.HasValue)
+		{
+			parameters.Add(new 낭냆
+			{
+				ParamId = new string[2]
+				{
+					v.낭낾(),
+					v.낭낲()
+				},
+				Value = 낭냮.낿(price.Value)
+			});
+		}
+		if (order.Duration.HasValue)
+		{
+			parameters.Add(new 낭냆
+			{
+				ParamId = new string[2]
+				{
+					v.낭낾(),
+					v.낭낕()
+				},
+				Value = EnumExtensions.GetEnumMember(order.Duration.Value)
+			});
+		}
+		if (order.OrderType.HasValue)
+		{
+			parameters.Add(new 낭냆
+			{
+				ParamId = new string[2]
+				{
+					v.낭낾(),
+					v.낭낢()
+				},
+				Value = EnumExtensions.GetEnumMember(order.OrderType.Value)
+			});
+		}
+		price = order.Quantity;
+		if (price.HasValue)
+		{
+			parameters.Add(new 낭냆
+			{
+				ParamId = new string[2]
+				{
+					v.낭낾(),
+					v.낭낶()
+				},
+				Value = 낭냮.낿(price.Value)
+			});
+		}
+		return parameters;
+	}
+}

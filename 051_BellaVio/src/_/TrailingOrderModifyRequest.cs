@@ -1,0 +1,34 @@
+using System.Collections.Generic;
+using 낭;
+using a;
+
+namespace 넌;
+
+internal class TrailingOrderModifyRequest : OrderModifyRequest
+{
+	public TrailingOrderModifyRequest(낭냝 order)
+		: base(order)
+	{
+	}
+
+	/// <summary>
+	/// Adds the trail offset after all parameters from the plain modify request.
+	/// </summary>
+	protected override IList<낭냆> 낒(낭냝 order)
+	{
+		IList<낭냆> list = base.낒(order);
+		if (order.TrailOffset.HasValue)
+		{
+			list.Add(new 낭냆
+			{
+				ParamId = new string[2]
+				{
+					v.낭낾(),
+					v.낼()
+				},
+				Value = 낭냮.낿(order.TrailOffset.Value)
+			});
+		}
+		return list;
+	}
+}

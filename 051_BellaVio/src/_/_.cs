@@ -1,0 +1,423 @@
+namespace 낭 {
+  using System;
+  using System.Collections.Generic;
+  using System.Linq;
+  using System.Threading;
+  using BellaVio.API;
+  using Newtonsoft.Json.Linq;
+
+  /// <summary>
+  /// Order-service session for the account named by 낺냋.UserName: turns pushed balance, fill,
+  /// position and strategy messages into events and wraps the fetch, submit, replace and cancel
+  /// requests.
+  /// </summary>
+  internal class 낭냔 : 낭냜, 낭냡 {
+    private const string BalanceUpdateTopic = "SUBSCRIBE_ACCOUNT_BALANCE_UPDATE";
+    private const string FillsUpdateTopic = "SUBSCRIBE_FILLS_UPDATE";
+    private const string PositionsUpdateTopic = "SUBSCRIBE_POSITIONS_UPDATE";
+    private const string StrategyEventsUpdateTopic = "SUBSCRIBE_STRATEGY_NEVENTS_UPDATE";
+
+    private readonly 낭냭 _orderIdSource;
+
+    internal event 낭냶 BalanceUpdated;
+    internal event 낭냎 PositionSetUpdated;
+    internal event 낭낣 FillsUpdated;
+    internal event 낭냯 StrategyEventsUpdated;
+
+    public 낭냔(낭냼 settings) : base(settings) {
+      _orderIdSource = new 낭냭(this);
+    }
+
+    /// <summary>
+    /// The &amp;&amp; chain stops at the first failing step, so error holds that step's message and
+    /// later subscriptions are not sent. The order id source is started last, after the base call
+    /// and all four subscriptions.
+    /// </summary>
+    public override bool 낿(CancellationToken cancellationToken, out string error) {
+      return
+        base.낿(cancellationToken, out error) &&
+        SubscribeAccountBalance(cancellationToken, out error) &&
+        SubscribeStrategyEvents(cancellationToken, out error) &&
+        SubscribeFills(cancellationToken, out error) &&
+        SubscribePositions(cancellationToken, out error) &&
+        _orderIdSource.낿(cancellationToken, out error);
+    }
+
+    internal 낭냴 낒(CancellationToken cancellationToken, out string error) {
+      낭내 request = new ();
+      request.Account = 낺냋.UserName;
+      request.Type = a.v.낒낥();
+
+      낭낦<넌.넌낣> result =
+        this.낿<넌.넌낣>(request, cancellationToken);
+      error = result.FormattedError;
+
+      return result.Messages.FirstOrDefault();
+    }
+
+    internal 낭냪[] 낭(CancellationToken cancellationToken, out string error) {
+      낭낯 request = new ();
+      request.OrderRecordSearch = a.v.낒낼();
+      request.Account = 낺냋.UserName;
+
+      낭낦<낭냉> result =
+        this.낿<낭냉>(request, cancellationToken);
+      error = result.FormattedError;
+
+      // A null from 낭냮.낿 becomes an empty array, so callers never get null here.
+      return
+        낭냮.낿<낭냉, 낭냪>(
+          result,
+          p => p.OrderEvents
+        )?.ToArray() ??
+        Array.Empty<낭냪>();
+    }
+
+    /// <summary>
+    /// Filters the orders from 냶 down to Filled and PartiallyFilled; a missing status counts as the
+    /// enum default and is kept only if that default is one of these two.
+    /// </summary>
+    internal 낭냪[] 넌(CancellationToken cancellationToken, out string error) {
+      return
+        냶(cancellationToken, out error)
+          .Where(order => order.OrderStatus.GetValueOrDefault() == ValratecOrderStatus.Filled || order.OrderStatus.GetValueOrDefault() == ValratecOrderStatus.PartiallyFilled)
+          .ToArray();
+    }
+
+    internal 낭냪[] 냶(CancellationToken cancellationToken, out string error) {
+      낭낯 request = new ();
+      request.OrderRecordSearch = a.v.낒냥();
+      request.Account = 낺냋.UserName;
+
+      낭낦<낭냉> result =
+        this.낿<낭냉>(request, cancellationToken);
+      error = result.FormattedError;
+
+      return 낭냮.낿<낭냉, 낭냪>(result, p => p.OrderEvents)?.ToArray() ?? Array.Empty<낭냪>();
+    }
+
+    internal IList<낭냺> 냎(CancellationToken cancellationToken, out string error) {
+      낭냷 request = new ();
+      request.StrategySelector =
+        new 낭낟 {
+          TraderId = 낺냋.UserName,
+          WantsActive = true,
+          WantsStopped = false
+        };
+
+      낭낦<낭냺> result =
+        this.낿<낭냺>(request, cancellationToken);
+      error = result.FormattedError;
+
+      // Unlike the other fetches, Messages is read directly rather than through 낭냮.낿; a null list
+      // still becomes an empty array.
+      return result.Messages?.ToArray() ?? Array.Empty<낭냺>();
+    }
+
+    internal 낭넑[] 낰(CancellationToken cancellationToken, out string error) {
+      낭낱 request = new ();
+      request.Account = 낺냋.UserName;
+
+      낭낦<낭넆> result =
+        this.낿<낭넆>(request, cancellationToken);
+      error = result.FormattedError;
+
+      return
+        낭냮.낿<낭넆, 낭넑>(
+          result,
+          p => p.PositionSetUpdates
+        )?.ToArray() ??
+        Array.Empty<낭넑>();
+    }
+
+    internal string 낿(
+      string account,
+      CancellationToken cancellationToken,
+      out string error) {
+      낭낪 request = new ();
+      request.Account = account;
+
+      낭낦<낭냰> result =
+        this.낿<낭냰>(request, cancellationToken);
+      error = result.FormattedError;
+
+      // Null-conditional access, so a missing result, message list or first message gives null and
+      // not an exception.
+      return result?.Messages?.FirstOrDefault()?.URL;
+    }
+
+    낭냖 낭냡.낒(CancellationToken cancellationToken, out string error) {
+      낭냓 request = new ();
+
+      낭낦<낭낳> result =
+        this.낿<낭낳>(request, cancellationToken);
+      error = result.FormattedError;
+
+      return result.Messages.FirstOrDefault();
+    }
+
+    internal 낭낦<낭냹> 낿(
+      낭냝 order,
+      CancellationToken cancellationToken,
+      out string error
+    ) {
+      // Each new submission takes a fresh SoeId from the order id source; when none comes back the
+      // request is never sent and error keeps the source's message.
+      long? soeId = _orderIdSource.낒(cancellationToken, out error);
+      if (!soeId.HasValue)
+        return null;
+
+      // Only four order kinds can be submitted here. Any other kind gives null, and the kind's
+      // name is appended to the error text.
+      낭냢 request =
+        order.OrderTypeKind switch {
+          낭넄.날냦 =>
+            new 넌.넌낤(order),
+          낭넄.날냳 =>
+            new 넌.넌낷(order),
+          낭넄.날넋 =>
+            new 넌.넌너(order),
+          낭넄.날냉 =>
+            new 넌.넌낗(order),
+          _ => null,
+        };
+
+      if (request == null) {
+        error = $"{a.v.낒냽()}{order.OrderTypeKind}";
+        return null;
+      }
+
+      // SubmitNow and SoeId are set after the kind-specific request is built, so every kind
+      // carries them.
+      request.SubmitNow = true;
+      request.SoeId = soeId.Value;
+
+      // Submissions register an order handler for their request id, while subscriptions register a
+      // subscription handler.
+      낭낦<낭냹> response =
+        this.낿<낭냹>(
+          request,
+          cancellationToken,
+          CreateOrderHandler
+        );
+      error = response.FormattedError;
+
+      return response;
+    }
+
+    /// <summary>
+    /// Replace path: no SoeId is taken, and the request is tied to an existing strategy by
+    /// strategyId.
+    /// </summary>
+    internal 낭낦<낭냿> 낿(
+      낭냝 order,
+      long strategyId,
+      CancellationToken cancellationToken,
+      out string error
+    ) {
+      // Kind 날냍 can only be replaced when SubOrderIndex has a value; otherwise it falls into the
+      // same unsupported-kind error as unknown kinds.
+      낭냙 request =
+        order.OrderTypeKind switch {
+          낭넄.날냦 =>
+            new 넌.넌냂(order),
+          낭넄.날냳 =>
+            new 넌.넌냯(order),
+          낭넄.날넋 =>
+            new 넌.넌냭(order),
+          낭넄.날냍 =>
+            order.SubOrderIndex.HasValue
+              ? new 넌.넌냬(order)
+              : null,
+          낭넄.날냉 =>
+            new 넌.넌낙(order),
+          _ => null,
+        };
+
+      if (request == null) {
+        error = $"{a.v.낒냽()}{order.OrderTypeKind}";
+        return null;
+      }
+
+      request.StrategyId = strategyId;
+      낭낦<낭냿> result =
+        this.낿<낭냿>(request, cancellationToken);
+      error = result.FormattedError;
+      
+      return result;
+    }
+
+    /// <summary>
+    /// Grouped submit: the whole list goes out as one request under a single SoeId.
+    /// </summary>
+    internal 낭낦<낭냹> 낿(
+      List<낭냝> orders,
+      CancellationToken cancellationToken,
+      out string error
+    ) {
+      long? soeId = _orderIdSource.낒(cancellationToken, out error);
+      if (!soeId.HasValue)
+        return null;
+
+      var request =
+        new 넌.넌납(orders) {
+          SubmitNow = true,
+          SoeId = soeId.Value
+        };
+
+      낭낦<낭냹> response =
+        this.낿<낭냹>(
+          request,
+          cancellationToken,
+          CreateOrderHandler
+        );
+      error = response.FormattedError;
+
+      return response;
+    }
+
+    /// <summary>
+    /// A cancel is sent as an order request of type CancelRequest that names the existing order
+    /// through OrderCancelReplaceId; the result is only success or failure.
+    /// </summary>
+    internal bool 낿(
+      낭냵 cancelRequest,
+      CancellationToken cancellationToken,
+      out string error) {
+      낭냊 request = new ();
+      request.OrderRequest = new 낭냪 {
+        OrderCancelReplaceId = cancelRequest.OrderId,
+        Symbol = cancelRequest.Symbol,
+        RequestType = ValratecOrderRequestType.CancelRequest
+      };
+
+      낭낦<낭냿> result =
+        this.낿<낭냿>(request, cancellationToken);
+      error = result.FormattedError;
+
+      return result.IsSuccess;
+    }
+
+    private bool SubscribeAccountBalance(CancellationToken cancellationToken, out string error) {
+      낭나 request = new (true) {
+        Account = 낺냋.UserName
+      };
+
+      낭낦<낭냿> result =
+        this.낿<낭냿>(
+          request,
+          cancellationToken,
+          CreateSubscriptionHandler
+        );
+      error = result.FormattedError;
+
+      return result.IsSuccess;
+    }
+
+    private bool SubscribeFills(CancellationToken cancellationToken, out string error) {
+      // SendPrior is false in every subscription, so the fills, positions and strategy
+      // subscriptions do not ask for prior state.
+      낭넍 request = new (true) {
+        Account =
+          new [] {
+            낺냋.UserName
+          },
+        SendPrior = false
+      };
+
+      var result =
+        this.낿<낭냿>(
+          request,
+          cancellationToken,
+          CreateSubscriptionHandler
+        );
+      error = result.FormattedError;
+
+      return result.IsSuccess;
+    }
+
+    private bool SubscribeStrategyEvents(CancellationToken cancellationToken, out string error) {
+      넌.넌낿 request = new (true) {
+        Username = 낺냋.UserName,
+        SendPrior = false,
+        WantsStopped = false
+      };
+
+      낭낦<낭냿> result =
+        this.낿<낭냿>(
+          request,
+          cancellationToken,
+          CreateSubscriptionHandler
+        );
+      error = result.FormattedError;
+
+      return result.IsSuccess;
+    }
+
+    private bool SubscribePositions(CancellationToken cancellationToken, out string error) {
+      낭낮 request = new (true) {
+        Account =
+          new [] {
+            낺냋.UserName
+          },
+        SendPrior = false
+      };
+
+      낭낦<낭냿> result =
+        this.낿<낭냿>(
+          request,
+          cancellationToken,
+          CreateSubscriptionHandler
+        );
+      error = result.FormattedError;
+
+      return result.IsSuccess;
+    }
+
+
+    /// <summary>
+    /// Pushed messages are sent by type to one event each; any other type goes to the base handler.
+    /// A message that deserializes to null is dropped without raising an event.
+    /// </summary>
+    protected override void 낿(JContainer message, string messageType) {
+      if (messageType == a.v.낒낝()) {
+        var balanceUpdate = message.ToObject<낭넋>();
+        if (balanceUpdate?.Balances == null)
+          return;
+
+        // One BalanceUpdated event is raised for each balance entry, not one for the whole
+        // message.
+        foreach (낭낺 balance in balanceUpdate.Balances)
+          BalanceUpdated?.Invoke(balance);
+      } else if (messageType == a.v.낒낹()) {
+        var fillsUpdate = message.ToObject<낭냍>();
+        if (fillsUpdate == null)
+          return;
+
+        FillsUpdated?.Invoke(fillsUpdate);
+      } else if (messageType == a.v.낒내()) {
+        var strategyUpdate = message.ToObject<낭낝>();
+        if (strategyUpdate == null)
+          return;
+
+        StrategyEventsUpdated?.Invoke(strategyUpdate);
+      } else if (messageType == a.v.낒낯()) {
+        var setUpdate = message.ToObject<낭넆>();
+        if (setUpdate == null)
+          return;
+
+        PositionSetUpdated?.Invoke(setUpdate);
+      } else {
+        base.낿(message, messageType);
+      }
+    }
+
+    protected static 낭너 CreateOrderHandler(long requestId) {
+      return new 낭냩(requestId);
+    }
+
+    protected static 낭너 CreateSubscriptionHandler(long requestId) {
+      return new 낭냠(requestId);
+    }
+  }
+}

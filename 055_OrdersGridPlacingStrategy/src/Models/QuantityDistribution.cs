@@ -1,0 +1,12 @@
+namespace OrdersGridPlacingStrategy.Models
+{
+    /// <summary>
+    /// Stored as its int value in settings, so member order must stay fixed.
+    /// </summary>
+    enum QuantityDistribution
+    {
+        Flat,
+        Pyramid,
+        InvertedPyramid
+    }
+}

@@ -1,0 +1,10 @@
+namespace EmulatorBasedHelper;
+
+/// <summary>
+/// Says how often the fee is charged for each trade.
+/// </summary>
+public enum FeeAccrualType
+{
+    PerSide,        // commission is accrued for each side of a trade (open and close)
+    PerRound        // commission is accrued once per trade (open and close)
+}

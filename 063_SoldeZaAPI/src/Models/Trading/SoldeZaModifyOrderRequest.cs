@@ -1,0 +1,6 @@
+namespace SoldeZa.API.Models.Trading
+{
+    public class SoldeZaModifyOrderRequest : SoldeZaOrderRequest
+    {
+    }
+}

@@ -1,0 +1,18 @@
+using System;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.RTD.Protocol;
+
+namespace TradingPlatform.RTD.Server;
+
+internal sealed class AskSizeDataTopic : QuoteDataTopic
+{
+	public AskSizeDataTopic(int topicId, Action<RtdMessageDataBase> messageSender, string symbolName, string connectionName)
+		: base(topicId, messageSender, symbolName, connectionName)
+	{
+	}
+
+	protected override double GetValue()
+	{
+		return symbol.AskSize;
+	}
+}

@@ -1,0 +1,29 @@
+using System;
+using System.Linq;
+using System.Net.Sockets;
+using System.Collections.Concurrent;
+using TradingPlatform.RTD;
+using TradingPlatform.RTD.Protocol;
+using TradingPlatform.BusinessLayer;
+using Protocol = TradingPlatform.RTD.Protocol;
+
+namespace 낿
+{
+    /// <summary>
+    /// Reports the bid price at one aggregated order-book depth, counted from zero.
+    /// </summary>
+    internal sealed class BidLevelPriceProvider: 냦
+    {
+
+        public BidLevelPriceProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, int level, string connectionName)
+            : base(topicId, sendMessage, symbolId, connectionName, level) { }
+
+        protected override double 낿()
+        {
+            // A depth past the end of the bid list yields NaN rather than throwing, so a shallow
+            // book leaves the cell without a number.
+            return 냼낦.DepthOfMarket.GetDepthOfMarketAggregatedCollections(null).Bids.ElementAtOrDefault(냼냭)?.Price ?? double.NaN;
+        }
+
+    }
+}

@@ -1,0 +1,25 @@
+using System;
+using System.Linq;
+using TradingPlatform.RTD.Protocol;
+
+namespace 낿
+{
+
+    /// <summary>
+    /// Reports the bid size at one aggregated order-book depth, counted from zero.
+    /// </summary>
+    internal sealed class BidLevelSizeProvider: 냦
+    {
+
+        public BidLevelSizeProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, int level, string connectionName)
+            : base(topicId, sendMessage, symbolId, connectionName, level) { }
+
+        protected override double 낿()
+        {
+            // Like the price provider, a missing level gives NaN instead of zero, so an empty
+            // level is never shown as no size.
+            return 냼낦.DepthOfMarket.GetDepthOfMarketAggregatedCollections(null).Bids.ElementAtOrDefault(냼냭)?.Size ?? double.NaN;
+        }
+
+    }
+}

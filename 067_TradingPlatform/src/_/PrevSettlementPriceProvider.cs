@@ -1,0 +1,23 @@
+using System;
+using TradingPlatform.RTD.Protocol;
+
+namespace 낿
+{
+
+	/// <summary>
+	/// Reports the instrument's previous settlement price as held on the symbol.
+	/// </summary>
+	internal sealed class PrevSettlementPriceProvider: 냾
+	{
+
+		public PrevSettlementPriceProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
+			: base(topicId, sendMessage, symbolId, connectionName) { }
+
+		protected override double 낿()
+		{
+			// The value is read fresh on each call and not cached here.
+			return 냼낦.PrevSettlement;
+		}
+
+	}
+}

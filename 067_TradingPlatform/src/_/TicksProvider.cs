@@ -1,0 +1,22 @@
+using System;
+using TradingPlatform.RTD.Protocol;
+
+namespace 낿
+{
+
+	/// <summary>
+	/// Reports the tick count, refreshed on each quote or daily bar.
+	/// </summary>
+	internal sealed class TicksProvider: QuoteDrivenValueProvider
+	{
+
+		public TicksProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
+			: base(topicId, sendMessage, symbolId, connectionName) { }
+
+		protected override double 낿()
+		{
+			return 냼낦.Ticks;
+		}
+
+	}
+}

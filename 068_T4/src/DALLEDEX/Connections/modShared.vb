@@ -1,0 +1,5 @@
+Namespace DALLEDEX.Connections
+Module modShared
+    Public goThread As New ConnectionThread
+End Module
+End Namespace

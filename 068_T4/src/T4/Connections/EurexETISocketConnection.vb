@@ -1,0 +1,104 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
+Imports T4.Messages
+
+Namespace T4.Connections
+
+#Region "EurexETI Socket Connections"
+
+    ''' ----------------------------------------------------------------------------------------------
+    ''' <summary>
+    ''' The EurexETI Socket Connection connects to, or accepts connections from,
+    ''' a server (or some other EurexETI Server).  
+    ''' </summary>
+    ''' ---------------------------------------------------------------------------------------------
+    Public Class EurexETISocketConnection
+        Inherits BaseSocketConnection
+
+        ''' <summary>
+        ''' A value of 1 selects the 8-byte header. Any other value, not only 5, selects the 16-byte
+        ''' header.
+        ''' </summary>
+        Public ETIVersion As Short = 1 '1 or 5
+
+        Friend Sub New(ByVal poConfig As ConnectionSvrConfiguration.ConnectionServer, _
+                       ByVal pbUseReceiveQueue As Boolean)
+            MyBase.New(poConfig, "EMail", False, pbUseReceiveQueue, 250000, 100000)
+
+            Me.Batching = Connection.BatchSetting.None
+
+        End Sub
+
+
+        ''' ------------------------------------------------------------------------------------------
+        ''' <summary>
+        ''' Send a message to the server.
+        ''' </summary>
+        ''' <param name="poMessage">The message to send.</param>
+        ''' ------------------------------------------------------------------------------------------
+        Protected Overrides Function OnSendMessage(ByVal poMessage As Messages.Message) As Boolean
+
+            ' When the connection is not ready, nothing is written and the function returns False.
+            If Me.ReadyForMessages = True Then
+
+                Try
+
+                    Dim lstreamPacket As New MemoryStream()
+                    Dim lbinWriter As New BinaryWriter(lstreamPacket)
+
+                    'msgSize
+                    'templateID
+                    'transactionID (ETI5)
+                    'padding (ETI5)
+
+                    Dim lintTemplateID As UInt16 = Convert.ToUInt16(EurexETI.GetTemplateForMessageType(poMessage.MessageType))
+
+
+                    ' BinaryWriter writes little-endian, so every header field goes out in
+                    ' little-endian byte order.
+                    Select Case Me.ETIVersion
+
+                        Case 1
+
+                            ' The length counts the 8-byte header: UInt32 length, UInt16 template
+                            ' and UInt16 padding. For example, a 100-byte body gives 108.
+                            lbinWriter.Write(Convert.ToUInt32(poMessage.Bytes.Length + 8))
+                            lbinWriter.Write(lintTemplateID)
+
+                            'padding
+                            lbinWriter.Write(Convert.ToUInt16(0))
+
+                        Case Else
+
+                            ' The header is 4 + 2 + 8 + 2 = 16 bytes, so a 100-byte body gives
+                            ' 116. The transaction id is always sent as zero.
+                            lbinWriter.Write(Convert.ToUInt32(poMessage.Bytes.Length + 16))
+                            lbinWriter.Write(lintTemplateID)
+
+                            'transaction id
+                            lbinWriter.Write(Convert.ToUInt64(0))
+
+                            'padding
+                            lbinWriter.Write(Convert.ToUInt16(0))
+
+                    End Select
+
+                    ''message
+                    lbinWriter.Write(poMessage.Bytes)
+
+                    ' Any exception below disconnects. The function returns False after a
+                    ' disconnect and also when the connection is not ready.
+                    Return Me.OnSendMessageImp(lstreamPacket.ToArray())
+
+                Catch ex As Exception
+                    Me.StandardDisconnectOnError("EurexETISocketConnection::OnSendMessage", "Error", ex)
+                End Try
+            End If
+
+        End Function
+    End Class
+#End Region
+
+
+End Namespace

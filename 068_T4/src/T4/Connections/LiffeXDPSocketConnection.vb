@@ -1,0 +1,51 @@
+Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
+Imports T4.Messages
+
+Namespace T4.Connections
+
+#Region "LiffeXDP Socket Connections"
+
+    ''' ----------------------------------------------------------------------------------------------
+    ''' <summary>
+    ''' The LiffeXDP Socket Connection connects to, or accepts connections from,
+    ''' a server (or some other LiffeXDP Server).  
+    ''' </summary>
+    ''' ---------------------------------------------------------------------------------------------
+    Public Class LiffeXDPSocketConnection
+        Inherits BaseSocketConnection
+
+        Friend Sub New(ByVal poConfig As ConnectionSvrConfiguration.ConnectionServer, _
+                       ByVal pbUseReceiveQueue As Boolean)
+            MyBase.New(poConfig, "EMail", False, pbUseReceiveQueue, 250000, 100000)
+
+            Me.Batching = Connection.BatchSetting.None
+
+        End Sub
+
+
+        ''' ------------------------------------------------------------------------------------------
+        ''' <summary>
+        ''' Send a Liffe XDP message that is prebuilt to LiffeXDP
+        ''' </summary>
+        ''' <param name="poMessage">The message to send.</param>
+        ''' ------------------------------------------------------------------------------------------
+        Protected Overrides Function OnSendMessage(ByVal poMessage As Messages.Message) As Boolean
+
+            Try
+                ' The bytes are sent unchanged, so the message must already be a complete XDP
+                ' packet.
+                Return Me.OnSendMessageImp(poMessage.Bytes)
+            Catch ex As Exception
+                ' The connection disconnects on error. The function then returns False, the
+                ' default for a Boolean function with no Return.
+                Me.StandardDisconnectOnError("LiffeXDPSocketConnection::OnSendMessage", "Error", ex)
+            End Try
+        End Function
+
+    End Class
+
+#End Region
+
+
+End Namespace

@@ -1,0 +1,12 @@
+using DxFeedVendor.Models;
+using Newtonsoft.Json;
+
+namespace DxFeedVendor.Common;
+/// <summary>
+/// Base for REST responses whose status is mapped to DxFeedResponseStatus.
+/// </summary>
+class DxFeedStatusResponse
+{
+	[JsonProperty("status")]
+	public DxFeedResponseStatus Status { get; set; }
+}

@@ -1,0 +1,6 @@
+namespace DxFeedVendor.VendorModel {
+    internal interface IOrderCounterparty {
+        string Buyer { get; }
+        string Seller { get; }
+    }
+}

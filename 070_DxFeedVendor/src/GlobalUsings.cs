@@ -1,0 +1,4 @@
+global using DxFeedVendor.SessionsManagers.Models;
+global using DxFeedVendor.API;
+global using DxFeedVendor.API.Models;
+global using DxFeedVendor.API.REST;
