@@ -5,6 +5,12 @@ namespace BinanceAPI.Clients
 {
 	public record BinanceClientConfig
 	{
+		/// <summary>
+		/// The exchange's spot test network: REST host and combined-stream WebSocket address.
+		/// </summary>
+		public const string TestnetBaseRestEndpoint = "https://testnet.binance.vision";
+		public const string TestnetBaseWssEndpoint = "wss://stream.testnet.binance.vision/stream";
+
 		public string BaseRestEndpoint { get; set; }
 		public string ApiKey { get; set; }
 		public string SecretKey { get; set; }

@@ -1,4 +1,4 @@
-using Binance.API.Net.Enums.SAPI;
+using OrderType = BinanceAPI.Models.Constants.BinanceOrderType;
 using BinanceAPI.Clients.Abstractions;
 using BinanceAPI.Clients.Business;
 using BinanceAPI.Clients.Extensions;

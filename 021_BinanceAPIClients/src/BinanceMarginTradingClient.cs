@@ -5,7 +5,6 @@ using BinanceAPI.Clients.Business;
 using BinanceAPI.Clients.Extensions;
 using BinanceAPI.Clients.Models;
 using BinanceAPI.Clients.Models.ApiLimits;
-using BinanceAPI.Exceptions;
 using BinanceAPI.Models;
 using BinanceAPI.Models.Trading;
 using BinanceAPI.QueryParams;

@@ -3,7 +3,6 @@ using BinanceAPI.Clients.Business;
 using BinanceAPI.Clients.Extensions;
 using BinanceAPI.Clients.Models;
 using BinanceAPI.Clients.Models.ApiLimits;
-using BinanceAPI.Enums;
 using BinanceAPI.Models.Trading;
 using BinanceAPI.QueryParams;
 using Refit;

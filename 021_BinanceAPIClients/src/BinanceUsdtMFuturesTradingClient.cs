@@ -2,7 +2,6 @@ using System;
 using System.Threading;
 using System.Threading.Tasks;
 using BinanceAPI.Clients.Abstractions;
-using BinanceAPI.Clients.Apis;
 using BinanceAPI.Clients.Business;
 using BinanceAPI.Clients.Extensions;
 using BinanceAPI.Clients.Models;

@@ -6,6 +6,9 @@ namespace SelmeRen.API.Models
     public enum SelmeRenSide
     {
         Buy,
-        Sell
+        Sell,
+        // Names the vendor (054) reads.
+        Bid = Buy,
+        Ask = Sell
     }
 }

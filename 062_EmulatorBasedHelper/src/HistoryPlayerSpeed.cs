@@ -16,5 +16,6 @@ public enum HistoryPlayerSpeed
     /// <summary>
     /// Process quotes all at once.
     /// </summary>
-    NoDelay
+    NoDelay,
+    Fast
 }

@@ -9,7 +9,7 @@ using AlvoTo.Modules.ServerStream;
 using AlvoTo.Modules.ServerStream.PacketSeparators;
 using ConsoleStartup;
 using CommandLine;
-using Mitano.Utilities.BufferedProcessor;
+using TradingPlatform.BusinessLayer.Utils;
 using ConsoleTransportProtocol;
 using AlvoTo.Modules.ServerStream.Sockets;
 using System.Diagnostics.Tracing;

@@ -1,7 +1,6 @@
 using CommandLine;
 using CommandLine.Text;
-using ConsoleStartupOptions;
-using ConsoleStartupOptions.Processors;
+using ConsoleStartup;
 using ConsoleTransportProtocol;
 using EmulatorBasedHelper;
 using EmulatorBasedHelper.CustomMessages;

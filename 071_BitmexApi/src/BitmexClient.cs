@@ -17,7 +17,7 @@ using Bitmex.Api.Business.Commands.Arguments;
 using Bitmex.Api.Models;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using Quantower.Utilities.ResponseWaiter;
+using Mitano.Utilities.ResponseWaiter;
 
 
 namespace Bitmex.Api

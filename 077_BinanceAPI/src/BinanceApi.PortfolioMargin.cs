@@ -3,10 +3,6 @@ using BinanceAPI.QueryParams;
 using Refit;
 using System.Threading;
 using System.Threading.Tasks;
-using Delete = Refit.DeleteAttribute;
-using Get = Refit.GetAttribute;
-using Post = Refit.PostAttribute;
-using Put = Refit.PutAttribute;
 
 namespace BinanceAPI;
 

@@ -3,7 +3,6 @@ using BinanceAPI.QueryParams;
 using Refit;
 using System.Threading;
 using System.Threading.Tasks;
-using Get = Refit.GetAttribute;
 
 namespace BinanceAPI;
 

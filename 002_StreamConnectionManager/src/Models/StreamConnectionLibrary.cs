@@ -6,5 +6,10 @@ namespace StreamConnectionManager.Models;
 public enum StreamConnectionLibrary
 {
     WebSocket4Net,
-    NativeDotNet
+    NativeDotNet,
+    ClientWebSocket,
+    SystemNetWebSocket,
+    Bybit,
+    HuobiGlobalFutureLib,
+    Custom
 }

@@ -3,4 +3,4 @@ namespace StreamConnectionManager.Models;
 /// <summary>
 /// Streams are grouped under one StreamId, and IsSubscribe chooses subscribe or unsubscribe.
 /// </summary>
-public record StreamSubscriptionItem(string StreamId, StreamMetadata[] Streams, bool IsSubscribe, Action Callback);
+public record StreamSubscriptionItem(string StreamId, StreamMetadata[] Streams, bool IsSubscribe, Action Callback = null);

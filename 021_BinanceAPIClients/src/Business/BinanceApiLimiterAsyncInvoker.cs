@@ -95,7 +95,7 @@ namespace BinanceAPI.Clients.Business
                 }
                 else
                 {
-                    if (!TryParseBinanceError(response.Error, out var error))
+                    if (!TryParseBinanceError(response.Error as ApiException, out var error))
                         error = new BinanceError { Code = (int)response.StatusCode, Message = response.ReasonPhrase };
 
                     result.Error = error;

@@ -3,7 +3,7 @@ using System.Net;
 using BinanceAPI.Clients.Models.ApiLimits;
 using BinanceAPI.Models;
 using Newtonsoft.Json;
-using Mitano.Utilities.BufferedProcessor;
+using TradingPlatform.BusinessLayer.Utils;
 using Refit;
 
 namespace BinanceAPI.Clients.Business
@@ -94,7 +94,7 @@ namespace BinanceAPI.Clients.Business
 						}
 						// Falls back to the HTTP status code and reason phrase when the body is
 						// not a parseable exchange error.
-						if (!TryParseBinanceError(result.Error, out var error))
+						if (!TryParseBinanceError(result.Error as ApiException, out var error))
 							error = new BinanceError { Code = (int)result.StatusCode, Message = result.ReasonPhrase };
 						response.Error = error;
 					}

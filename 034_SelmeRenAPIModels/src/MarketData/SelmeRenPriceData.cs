@@ -51,7 +51,7 @@ namespace SelmeRen.API.Models.MarketData
         public double? PostMarketLast { get { return priceData.PostMarketLast; } }
         public double? PostMarketVolume { get { return priceData.PostMarketVolume; } }
         public double? PostMarketChange { get { return priceData.PostMarketChange; } }
-        public float? PostMarketPercentChange { get { return priceData.PreMarketPercentChange; } }
+        public float? PostMarketPercentChange { get { return priceData.PostMarketPercentChange; } }
 
         /// <summary>
         /// Public, unlike the other wrappers, so callers outside the library can also build one

@@ -12,7 +12,11 @@ namespace SelmeRen.API.Models.MarketData
         Trade,
         OrderBook,
         Limits,
-        Greeks
+        Greeks,
+        // Names the vendor (054) subscribes with.
+        Quotes = Quote,
+        Trades = Trade,
+        Book = OrderBook
     }
 
     /// <summary>

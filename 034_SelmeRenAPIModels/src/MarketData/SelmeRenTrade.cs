@@ -13,6 +13,10 @@ namespace SelmeRen.API.Models.MarketData
         None,
         Buy,
         Sell,
+        // Names the vendor (054) reads.
+        Bid = Buy,
+        Ask = Sell,
+        Auto = None,
     }
 
     /// <summary>

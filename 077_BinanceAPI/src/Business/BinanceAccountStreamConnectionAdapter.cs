@@ -15,6 +15,11 @@ namespace BinanceAPI.Business;
 /// </summary>
 public class BinanceAccountStreamConnectionAdapter : BinanceStreamConnectionAdapter
 {
+    /// <summary>
+    /// The exchange's WebSocket API address, where the signed user-data subscription is made.
+    /// </summary>
+    public const string BaseSpotUserWssEndpoint = "wss://ws-api.binance.com:443/ws-api/v3";
+
     private readonly string secretKey;
 
     public BinanceAccountStreamConnectionAdapter(string connectorId, string secretKey, IDebugLogger logger, JsonSerializerSettings serializerSettings) : base(connectorId, logger, serializerSettings)

@@ -7,7 +7,7 @@ using BinanceAPI.Models.Streams;
 using BinanceAPI.Models.Trading;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using Quantower.Utilities.ResponseWaiter;
+using Mitano.Utilities.ResponseWaiter;
 using StreamConnectionManager.Abstractions;
 using StreamConnectionManager.Models;
 

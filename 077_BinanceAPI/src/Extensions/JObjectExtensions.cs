@@ -10,7 +10,7 @@ namespace BinanceAPI.Extensions
 		/// default; a missing key, an empty string or a value equal to the default moves on to the
 		/// next key.
 		/// </summary>
-		public static T GetValue<T>(this JObject jObject, T @default, params string[] keys)
+		public static T GetValue<T>(this JObject jObject, T defaultValue, params string[] keys)
 		{
 			foreach (var key in keys)
 			{
@@ -42,11 +42,11 @@ namespace BinanceAPI.Extensions
 				}
 				// A found value equal to the default counts as absent, so a later key can still
 				// supply a real value.
-				if (Equals(result, @default))
+				if (Equals(result, defaultValue))
 					continue;
 				return result;
 			}
-			return @default;
+			return defaultValue;
 		}
 
 		internal static bool TryParseDecimal<T>(JToken token, out decimal result)

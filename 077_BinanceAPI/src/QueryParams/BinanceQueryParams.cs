@@ -10,10 +10,10 @@ namespace BinanceAPI.QueryParams
     /// </summary>
     public class BinanceQueryParams
     {
-        [AliasAs("timestamp")] [IgnoreDataMember]
+        [AliasAs("timestamp")]
         public long Timestamp { get; }
 
-        [AliasAs("recvWindow")] [IgnoreDataMember]
+        [AliasAs("recvWindow")]
         public long RequestTimeout { get; }
 
         /// <summary>

@@ -8,6 +8,10 @@ namespace BinanceAPI.Clients.Models.ApiLimits
 	public enum BinanceApiLimiterNotificationType
 	{
 		LimitReached,
-		TooManyRequests
+		TooManyRequests,
+
+		// The vendor's (022) names: a priority level's limit was reached, or the server refused calls.
+		Accepted = LimitReached,
+		Exceeded = TooManyRequests,
 	}
 }

@@ -11,5 +11,17 @@ namespace BinanceAPI.Clients.Models.ApiLimits
 		Low,
 		Medium,
 		High,
+
+		// Names the vendor (022) gives its calls; each stands for one of the three levels above, so
+		// the limiter treats it as that level.
+		Repeater = Low,
+		UaC = Low,
+		UaM = Low,
+		None = Medium,
+		Default = Medium,
+		Normal = Medium,
+		MarketDepth = Medium,
+		Level1 = High,
+		RealTimeOrder = High,
 	}
 }

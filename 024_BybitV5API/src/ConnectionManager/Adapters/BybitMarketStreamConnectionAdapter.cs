@@ -9,7 +9,7 @@ namespace BybitV5API.ConnectionManager.Adapters
 {
     internal class BybitMarketStreamConnectionAdapter : BybitBaseStreamConnectionAdapter
     {
-        public BybitMarketStreamConnectionAdapter(JsonSerializerOptions jsonSerializerOptions, bool allowBiteSerialization) : base(jsonSerializerOptions, allowBiteSerialization)
+        public BybitMarketStreamConnectionAdapter(JsonSerializerOptions jsonSerializerOptions, bool allowBiteSerialization = true) : base(jsonSerializerOptions, allowBiteSerialization)
         {
         }
 

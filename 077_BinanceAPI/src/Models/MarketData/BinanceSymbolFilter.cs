@@ -8,6 +8,15 @@ namespace BinanceAPI.Models.MarketData
     [DataContract]
     public class BinanceSymbolFilter
     {
+        // Filter types by the rule they carry (the vendor picks a symbol's filters by these).
+        public const string FilterTypeForPrice = BinanceAPI.Models.Constants.BinanceSymbolFilterType.PRICE_FILTER;
+        public const string FilterTypeForLotSize = BinanceAPI.Models.Constants.BinanceSymbolFilterType.LOT_SIZE;
+        public const string FilterTypeForMarketLotSize = BinanceAPI.Models.Constants.BinanceSymbolFilterType.MARKET_LOT_SIZE;
+        public const string FilterTypeForMinNotional = BinanceAPI.Models.Constants.BinanceSymbolFilterType.MIN_NOTIONAL;
+        public const string FilterTypeForNotional = BinanceAPI.Models.Constants.BinanceSymbolFilterType.NOTIONAL;
+        public const string FilterTypeForMaxNotional = BinanceAPI.Models.Constants.BinanceSymbolFilterType.MAX_NOTIONAL;
+        public const string FilterTypeForTrailingStopDelta = BinanceAPI.Models.Constants.BinanceSymbolFilterType.TRAILING_DELTA;
+
         [DataMember(Name = "filterType")]
         public string Type { get; set; }
 

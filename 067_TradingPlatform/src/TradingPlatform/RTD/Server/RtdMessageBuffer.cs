@@ -1,4 +1,4 @@
-using Mitano.Utilities.BufferedProcessor;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.RTD.Protocol;
 
 namespace TradingPlatform.RTD.Server;

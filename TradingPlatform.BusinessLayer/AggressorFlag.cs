@@ -1,0 +1,10 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Side that started a trade.</summary>
+public enum AggressorFlag
+{
+    NotSet,
+    Buy,
+    Sell,
+    None,
+}

@@ -1,0 +1,250 @@
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
+
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>
+/// A live connection: it creates its vendor, connects it with the connection's settings, loads what the vendor offers
+/// and turns the vendor's messages into its business objects.
+/// </summary>
+public partial class Connection
+{
+    private readonly object stateLocker = new();
+    private Action<Message> messageListeners;
+    private MessageProcessor messageProcessor;
+    private CancellationTokenSource connectCancellation;
+
+    public ConnectionInfo Info { get; }
+    public string Id => this.Info.Id;
+    public string Name => this.Info.Name;
+    public string VendorName => this.Info.VendorName;
+    public Vendor Vendor { get; private set; }
+    public ConnectionState State { get; private set; } = ConnectionState.Disconnected;
+    public bool Connected => this.State == ConnectionState.Connected;
+    public ConnectionType Type { get; set; }
+    public ConnectionResult LastConnectionResult { get; private set; }
+    public BusinessObjects BusinessObjects { get; }
+
+    public IList<SettingItem> Settings
+    {
+        get => this.Info.Settings;
+        set => this.Info.Settings = value;
+    }
+
+    public event EventHandler<ConnectionStateChangedEventArgs> StateChanged;
+    public event EventHandler<ConnectionConnectingProgressChangedEventArgs> ConnectingProgressChanged;
+
+    internal Connection(ConnectionInfo info)
+    {
+        this.Info = info;
+        this.BusinessObjects = new BusinessObjects(this);
+    }
+
+    /// <summary>Connects the vendor and loads its accounts, symbols, orders and positions; returns how it ended.</summary>
+    public ConnectionResult Connect()
+    {
+        lock (this.stateLocker)
+        {
+            if (this.State == ConnectionState.Connected || this.State == ConnectionState.Connecting)
+                return this.LastConnectionResult;
+            this.connectCancellation = new CancellationTokenSource();
+        }
+
+        var token = this.connectCancellation.Token;
+        this.ChangeState(ConnectionState.Connecting);
+        try
+        {
+            this.Vendor ??= Core.Instance.Connections.CreateVendor(this.VendorName);
+            if (this.Vendor == null)
+                return this.Fail(ConnectionResult.CreateFail($"Vendor '{this.VendorName}' is not found"));
+
+            this.messageProcessor = new MessageProcessor(this.ProcessMessage);
+            if (!this.Info.SyncMsgProcessing)
+                this.messageProcessor.Start();
+            this.Vendor.NewMessage += this.OnVendorMessage;
+
+            this.ReportProgress(10);
+            var result = this.Vendor.Connect(new ConnectRequestParameters { ConnectionSettings = this.Settings, CancellationToken = token });
+            if (result == null || !result.Success)
+                return this.Fail(result ?? ConnectionResult.CreateFail());
+
+            this.ReportProgress(40);
+            foreach (var account in this.Vendor.GetAccounts(token) ?? new List<MessageAccount>())
+                this.ProcessMessage(account);
+            this.ReportProgress(60);
+            foreach (var symbol in this.Vendor.GetSymbols(token) ?? new List<MessageSymbol>())
+                this.ProcessMessage(symbol);
+            this.ReportProgress(80);
+            foreach (var order in this.Vendor.GetPendingOrders(token) ?? new List<MessageOpenOrder>())
+                this.ProcessMessage(order);
+            foreach (var position in this.Vendor.GetPositions(token) ?? new List<MessageOpenPosition>())
+                this.ProcessMessage(position);
+
+            this.LastConnectionResult = result;
+            this.ChangeState(ConnectionState.Connected);
+            this.Vendor.OnConnected(token);
+            this.ReportProgress(100);
+            return result;
+        }
+        catch (OperationCanceledException)
+        {
+            return this.Fail(ConnectionResult.CreateCancelled());
+        }
+        catch (Exception ex)
+        {
+            Core.Instance.Loggers.Log(ex, $"Connection '{this.Name}' failed", LoggingLevel.Error, this.Name);
+            return this.Fail(ConnectionResult.CreateFail(ex.Message));
+        }
+    }
+
+    public void Disconnect()
+    {
+        lock (this.stateLocker)
+        {
+            if (this.State == ConnectionState.Disconnected)
+                return;
+            this.connectCancellation?.Cancel();
+        }
+
+        this.ChangeState(ConnectionState.Disconnecting);
+        try
+        {
+            this.Vendor?.Disconnect();
+        }
+        catch (Exception ex)
+        {
+            Core.Instance.Loggers.Log(ex, null, LoggingLevel.Error, this.Name);
+        }
+        finally
+        {
+            if (this.Vendor != null)
+                this.Vendor.NewMessage -= this.OnVendorMessage;
+            this.messageProcessor?.Stop();
+            this.ChangeState(ConnectionState.Disconnected);
+        }
+    }
+
+    public PingResult Ping() => this.Connected ? this.Vendor.Ping() : PingResult.Disconnected();
+
+    public void SendCustomRequest(RequestParameters parameters) => this.Vendor?.SendCustomRequest(parameters);
+
+    public IList<OrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters)
+        => (this.Vendor?.GetOrdersHistory(parameters) ?? new List<MessageOrderHistory>()).Select(m => new OrderHistory(m, this)).ToList();
+
+    public IList<Trade> GetTrades(TradesHistoryRequestParameters parameters)
+        => (this.Vendor?.GetTrades(parameters) ?? new List<MessageTrade>()).Select(m => new Trade(m, this)).ToList();
+
+    internal IList<IHistoryItem> LoadHistory(HistoryRequestParameters parameters) => this.Vendor?.LoadHistory(parameters);
+
+    internal void SubscribeSymbol(Symbol symbol, SubscribeQuoteType type)
+        => this.Vendor?.SubscribeSymbol(new SubscribeQuotesParameters { SymbolId = symbol.Id, SubscribeType = type });
+
+    internal void UnSubscribeSymbol(Symbol symbol, SubscribeQuoteType type)
+        => this.Vendor?.UnSubscribeSymbol(new SubscribeQuotesParameters { SymbolId = symbol.Id, SubscribeType = type });
+
+    /// <summary>Adds a listener that sees every message this connection processes (the backtest console forwards them).</summary>
+    private void SubscribeOnMessage(Action<Message> listener) => this.messageListeners += listener;
+
+    private void OnVendorMessage(Message message)
+    {
+        if (this.Info.SyncMsgProcessing)
+            this.ProcessMessage(message);
+        else
+            this.messageProcessor.Push(message);
+    }
+
+    private void ProcessMessage(Message message)
+    {
+        try
+        {
+            switch (message)
+            {
+                case MessageSymbol symbol:
+                    this.BusinessObjects.AddOrUpdate(symbol);
+                    break;
+                case MessageAccount account:
+                    this.BusinessObjects.AddOrUpdate(account);
+                    break;
+                case MessageQuote quote:
+                    this.BusinessObjects.GetSymbol(quote.SymbolId)?.OnMessageQuote(quote);
+                    break;
+                case MessageOrderHistory:
+                    break;
+                case MessageOpenOrder order:
+                    if (order.Status is OrderStatus.Filled or OrderStatus.Cancelled or OrderStatus.Refused)
+                        this.BusinessObjects.orders.TryRemove(order.OrderId, out _);
+                    else if (this.BusinessObjects.orders.TryGetValue(order.OrderId, out var existing))
+                        existing.Update(order);
+                    else
+                        this.BusinessObjects.orders[order.OrderId] = new Order(order, this);
+                    break;
+                case MessageCloseOrder closeOrder:
+                    this.BusinessObjects.orders.TryRemove(closeOrder.OrderId, out _);
+                    break;
+                case MessageOpenPosition position:
+                    if (this.BusinessObjects.positions.TryGetValue(position.PositionId, out var existingPosition))
+                        existingPosition.Update(position);
+                    else
+                        this.BusinessObjects.positions[position.PositionId] = new Position(position, this);
+                    break;
+                case MessageClosePosition closePosition:
+                    this.BusinessObjects.positions.TryRemove(closePosition.PositionId, out _);
+                    break;
+                case MessageTrade trade:
+                    this.BusinessObjects.trades[trade.TradeId ?? Guid.NewGuid().ToString("N")] = new Trade(trade, this);
+                    break;
+            }
+
+            this.messageListeners?.Invoke(message);
+        }
+        catch (Exception ex)
+        {
+            Core.Instance.Loggers.Log(ex, null, LoggingLevel.Error, this.Name);
+        }
+    }
+
+    private ConnectionResult Fail(ConnectionResult result)
+    {
+        this.LastConnectionResult = result;
+        if (this.Vendor != null)
+            this.Vendor.NewMessage -= this.OnVendorMessage;
+        this.messageProcessor?.Stop();
+        this.ChangeState(ConnectionState.Failed);
+        this.ChangeState(ConnectionState.Disconnected);
+        return result;
+    }
+
+    private void ReportProgress(int progress)
+        => this.ConnectingProgressChanged?.Invoke(this, new ConnectionConnectingProgressChangedEventArgs(this, progress));
+
+    private void ChangeState(ConnectionState newState)
+    {
+        ConnectionState oldState;
+        lock (this.stateLocker)
+        {
+            oldState = this.State;
+            if (oldState == newState)
+                return;
+            this.State = newState;
+        }
+
+        var args = new ConnectionStateChangedEventArgs(this, oldState, newState, this.LastConnectionResult);
+        this.StateChanged?.Invoke(this, args);
+        Core.Instance.Connections.OnConnectionStateChanged(this, args);
+    }
+
+    public override string ToString() => this.Name;
+
+    /// <summary>The queue that processes a connection's messages in order on its own thread.</summary>
+    private sealed class MessageProcessor : BufferedProcessor<Message>
+    {
+        private readonly Action<Message> process;
+
+        public MessageProcessor(Action<Message> process)
+        {
+            this.process = process;
+        }
+
+        protected override void Process(Message message) => this.process(message);
+    }
+}

@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>What a connection is for.</summary>
+public enum ConnectionType
+{
+    Broker,
+    Simulation,
+    LocalActiveBroker,
+}

@@ -1,0 +1,12 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Which price stream a history is built from.</summary>
+public enum HistoryType
+{
+    Last,
+    Bid,
+    Ask,
+    BidAsk,
+    Mark,
+    Midpoint,
+}

@@ -1,0 +1,20 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Kind of a log entry.</summary>
+public enum LoggingLevel
+{
+    System,
+    Error,
+    Trading,
+    Info,
+    Verbose,
+    Debug,
+    Trace,
+    Warning,
+    Critical,
+    Exception,
+    Information,
+    Important,
+    LoadingHistory,
+    DataLatency,
+}

@@ -1,0 +1,13 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>State of an order.</summary>
+public enum OrderStatus
+{
+    Opened,
+    PartiallyFilled,
+    Filled,
+    Cancelled,
+    Refused,
+    Inactive,
+    Unspecified,
+}

@@ -1,0 +1,24 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A value of a history item, read through its indexer.</summary>
+public enum PriceType
+{
+    Open,
+    High,
+    Low,
+    Close,
+    Volume,
+    Ticks,
+    OpenInterest,
+    QuoteAssetVolume,
+    FundingRate,
+    Bid,
+    Ask,
+    BidSize,
+    AskSize,
+    Last,
+    Mark,
+    Median,
+    Typical,
+    Weighted,
+}

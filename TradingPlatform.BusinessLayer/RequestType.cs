@@ -1,0 +1,11 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Kind of a request to a vendor.</summary>
+public enum RequestType
+{
+    PlaceOrder,
+    ModifyOrder,
+    CancelOrder,
+    ClosePosition,
+    ExecuteCustom,
+}

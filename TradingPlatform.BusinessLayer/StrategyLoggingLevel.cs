@@ -1,0 +1,10 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum StrategyLoggingLevel
+{
+    Info,
+    Trading,
+    Error,
+    Debug,
+    Trace,
+}

@@ -1,0 +1,12 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Which quote stream of a symbol is subscribed. Level1 stands for Quote and BidAsk for Level2 (the depth), as callers name them both.</summary>
+public enum SubscribeQuoteType
+{
+    Quote,
+    Level2,
+    Last,
+    Mark,
+    Level1 = Quote,
+    BidAsk = Level2,
+}

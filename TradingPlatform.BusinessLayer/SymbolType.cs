@@ -1,0 +1,22 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Kind of instrument.</summary>
+public enum SymbolType
+{
+    Unknown,
+    Crypto,
+    Futures,
+    Options,
+    Forex,
+    Indexes,
+    Equities,
+    CFD,
+    Swap,
+    ETF,
+    Bonds,
+    Synthetic,
+    Commodities,
+    Spot,
+    Warrants,
+    Other,
+}

@@ -1,0 +1,12 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How long an order stays in the book.</summary>
+public enum TimeInForce
+{
+    Day,
+    GTC,
+    IOC,
+    FOK,
+    GTD,
+    Default,
+}

@@ -1,0 +1,211 @@
+// Stand-in for the exchange's accounts and order handling (replacement server for tests): per API
+// key balances and orders; MARKET orders and crossing LIMIT orders fill at the best price, other
+// LIMIT orders rest and lock their funds; conditional (strategy) orders are kept apart.
+namespace BinanceServer;
+
+public sealed class ServerOrder
+{
+    public long OrderId { get; init; }
+    public string Symbol { get; init; }
+    public string ClientOrderId { get; init; }
+    public string Side { get; init; }
+    public string Type { get; init; }
+    public string TimeInForce { get; init; }
+    public decimal Price { get; init; }
+    public decimal StopPrice { get; init; }
+    public decimal Quantity { get; init; }
+    public decimal ExecutedQuantity { get; set; }
+    public decimal QuoteQuantity { get; set; }
+    public string Status { get; set; }
+    public long Time { get; init; }
+    public long UpdateTime { get; set; }
+    /// <summary>True for a conditional (strategy) order of the portfolio-margin routes.</summary>
+    public bool IsConditional { get; init; }
+    /// <summary>Which order book of the account holds it: "spot", "cm".</summary>
+    public string Market { get; init; }
+}
+
+public sealed class Balance
+{
+    public decimal Free { get; set; }
+    public decimal Locked { get; set; }
+}
+
+public sealed class Account
+{
+    public string ApiKey { get; init; }
+    public string SecretKey { get; init; }
+    public Dictionary<string, Balance> Balances { get; } = new(StringComparer.Ordinal);
+    public List<ServerOrder> Orders { get; } = [];
+}
+
+public sealed class ApiError(int httpStatus, int code, string message) : Exception(message)
+{
+    public int HttpStatus { get; } = httpStatus;
+    public int Code { get; } = code;
+}
+
+public sealed class TradingState
+{
+    private readonly MarketState market;
+    private readonly Dictionary<string, Account> accounts = new(StringComparer.Ordinal);
+    private readonly object locker = new();
+    private long nextOrderId = 1000;
+
+    public TradingState(MarketState market) => this.market = market;
+
+    public Account AddAccount(string apiKey, string secretKey, IDictionary<string, decimal> balances)
+    {
+        var account = new Account { ApiKey = apiKey, SecretKey = secretKey };
+        foreach (var (asset, amount) in balances)
+            account.Balances[asset] = new Balance { Free = amount };
+        lock (locker)
+            accounts[apiKey] = account;
+        return account;
+    }
+
+    public bool TryGetAccount(string apiKey, out Account account)
+    {
+        lock (locker)
+            return accounts.TryGetValue(apiKey ?? "", out account);
+    }
+
+    public object Lock => locker;
+
+    public SymbolInfo GetSymbol(string symbol)
+        => symbol != null && market.Symbols.TryGetValue(symbol, out var s) ? s : throw new ApiError(400, -1121, "Invalid symbol.");
+
+    public ServerOrder NewOrder(Account account, string marketName, IDictionary<string, string> p, long now, bool conditional)
+    {
+        var s = GetSymbol(Get(p, "symbol"));
+        var side = Get(p, "side");
+        if (side is not ("BUY" or "SELL"))
+            throw new ApiError(400, -1117, "Invalid side.");
+        var type = conditional ? Get(p, "strategyType") : Get(p, "type");
+        if (type == null)
+            throw new ApiError(400, -1102, $"Mandatory parameter '{(conditional ? "strategyType" : "type")}' was not sent, was empty/null, or malformed.");
+        var plain = type is "LIMIT" or "MARKET";
+        if (conditional == plain || (marketName == "spot" && !plain))
+            throw new ApiError(400, -1116, "Invalid orderType.");
+        var quantity = Dec(p, "quantity") ?? throw new ApiError(400, -1102, "Mandatory parameter 'quantity' was not sent, was empty/null, or malformed.");
+        var price = Dec(p, "price");
+        if (type == "LIMIT" && price == null)
+            throw new ApiError(400, -1102, "Mandatory parameter 'price' was not sent, was empty/null, or malformed.");
+        var stopPrice = Dec(p, "stopPrice");
+        if (conditional && type != "TRAILING_STOP_MARKET" && stopPrice == null)
+            throw new ApiError(400, -1102, "Mandatory parameter 'stopPrice' was not sent, was empty/null, or malformed.");
+
+        lock (locker)
+        {
+            var order = new ServerOrder
+            {
+                OrderId = ++nextOrderId,
+                Symbol = s.Symbol,
+                ClientOrderId = Get(p, conditional ? "newClientStrategyId" : "newClientOrderId") ?? $"srv{nextOrderId}",
+                Side = side,
+                Type = type,
+                TimeInForce = Get(p, "timeInForce") ?? (type == "MARKET" ? null : "GTC"),
+                Price = price ?? 0,
+                StopPrice = stopPrice ?? 0,
+                Quantity = quantity,
+                Status = "NEW",
+                Time = now,
+                UpdateTime = now,
+                IsConditional = conditional,
+                Market = marketName,
+            };
+
+            if (!conditional)
+            {
+                var best = side == "BUY" ? market.BestAsk(s) : market.BestBid(s);
+                var crosses = type == "MARKET" || (side == "BUY" ? price >= best : price <= best);
+                if (marketName == "spot")
+                    Settle(account, s, order, crosses, best);
+                else if (crosses)
+                    Fill(order, best);
+            }
+
+            account.Orders.Add(order);
+            return order;
+        }
+    }
+
+    public ServerOrder CancelOrder(Account account, string marketName, IDictionary<string, string> p, long now, bool conditional)
+    {
+        var s = GetSymbol(Get(p, "symbol"));
+        var id = Get(p, conditional ? "strategyId" : "orderId");
+        var clientId = Get(p, "origClientOrderId");
+        lock (locker)
+        {
+            var order = account.Orders.FirstOrDefault(o => o.Market == marketName && o.IsConditional == conditional && o.Symbol == s.Symbol
+                                                           && (id != null ? o.OrderId.ToString() == id : o.ClientOrderId == clientId));
+            if (order == null || order.Status != "NEW")
+                throw new ApiError(400, -2011, "Unknown order sent.");
+
+            order.Status = "CANCELED";
+            order.UpdateTime = now;
+            if (marketName == "spot")
+                Unlock(account, s, order);
+            return order;
+        }
+    }
+
+    public ServerOrder[] OpenOrders(Account account, string marketName, bool conditional, string symbol)
+    {
+        lock (locker)
+            return account.Orders.Where(o => o.Market == marketName && o.IsConditional == conditional && o.Status == "NEW" && (symbol == null || o.Symbol == symbol)).ToArray();
+    }
+
+    private static void Fill(ServerOrder order, decimal price)
+    {
+        order.ExecutedQuantity = order.Quantity;
+        order.QuoteQuantity = order.Quantity * price;
+        order.Status = "FILLED";
+    }
+
+    /// <summary>Spot: a fill moves base and quote at once; a resting order locks what it may spend.</summary>
+    private static void Settle(Account account, SymbolInfo s, ServerOrder order, bool fills, decimal best)
+    {
+        var baseBalance = GetBalance(account, s.BaseAsset);
+        var quoteBalance = GetBalance(account, s.QuoteAsset);
+        var cost = order.Quantity * (fills ? best : order.Price);
+        if (order.Side == "BUY" ? quoteBalance.Free < cost : baseBalance.Free < order.Quantity)
+            throw new ApiError(400, -2010, "Account has insufficient balance for requested action.");
+
+        if (fills)
+        {
+            Fill(order, best);
+            if (order.Side == "BUY") { quoteBalance.Free -= cost; baseBalance.Free += order.Quantity; }
+            else { baseBalance.Free -= order.Quantity; quoteBalance.Free += cost; }
+        }
+        else if (order.Side == "BUY") { quoteBalance.Free -= cost; quoteBalance.Locked += cost; }
+        else { baseBalance.Free -= order.Quantity; baseBalance.Locked += order.Quantity; }
+    }
+
+    private static void Unlock(Account account, SymbolInfo s, ServerOrder order)
+    {
+        if (order.Side == "BUY")
+        {
+            var quote = GetBalance(account, s.QuoteAsset);
+            var cost = order.Quantity * order.Price;
+            quote.Locked -= cost; quote.Free += cost;
+        }
+        else
+        {
+            var b = GetBalance(account, s.BaseAsset);
+            b.Locked -= order.Quantity; b.Free += order.Quantity;
+        }
+    }
+
+    private static Balance GetBalance(Account account, string asset)
+    {
+        if (!account.Balances.TryGetValue(asset, out var balance))
+            account.Balances[asset] = balance = new Balance();
+        return balance;
+    }
+
+    public static string Get(IDictionary<string, string> p, string key) => p.TryGetValue(key, out var v) && !string.IsNullOrEmpty(v) ? v : null;
+
+    public static decimal? Dec(IDictionary<string, string> p, string key)
+        => Get(p, key) is { } v ? decimal.TryParse(v, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var d) ? d : throw new ApiError(400, -1100, $"Illegal characters found in parameter '{key}'.") : null;
+}
