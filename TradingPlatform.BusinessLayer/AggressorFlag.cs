@@ -7,4 +7,6 @@ public enum AggressorFlag
     Buy,
     Sell,
     None,
+    NonQuoted,
+    Unknown,
 }

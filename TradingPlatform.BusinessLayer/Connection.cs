@@ -68,6 +68,7 @@ public partial class Connection
             if (result == null || !result.Success)
                 return this.Fail(result ?? ConnectionResult.CreateFail());
 
+            this.LoadReferenceData(token);
             this.ReportProgress(40);
             foreach (var account in this.Vendor.GetAccounts(token) ?? new List<MessageAccount>())
                 this.ProcessMessage(account);
@@ -168,30 +169,29 @@ public partial class Connection
                 case MessageQuote quote:
                     this.BusinessObjects.GetSymbol(quote.SymbolId)?.OnMessageQuote(quote);
                     break;
-                case MessageOrderHistory:
+                case MessageOrderHistory orderHistory:
+                    Core.Instance.OnOrdersHistoryAdded(new OrderHistory(orderHistory, this));
+                    break;
+                case MessageRule rule:
+                    this.OnMessageRule(rule);
                     break;
                 case MessageOpenOrder order:
-                    if (order.Status is OrderStatus.Filled or OrderStatus.Cancelled or OrderStatus.Refused)
-                        this.BusinessObjects.orders.TryRemove(order.OrderId, out _);
-                    else if (this.BusinessObjects.orders.TryGetValue(order.OrderId, out var existing))
-                        existing.Update(order);
-                    else
-                        this.BusinessObjects.orders[order.OrderId] = new Order(order, this);
+                    this.OnMessageOpenOrder(order);
                     break;
                 case MessageCloseOrder closeOrder:
-                    this.BusinessObjects.orders.TryRemove(closeOrder.OrderId, out _);
+                    this.OnMessageCloseOrder(closeOrder);
                     break;
                 case MessageOpenPosition position:
-                    if (this.BusinessObjects.positions.TryGetValue(position.PositionId, out var existingPosition))
-                        existingPosition.Update(position);
-                    else
-                        this.BusinessObjects.positions[position.PositionId] = new Position(position, this);
+                    this.OnMessageOpenPosition(position);
                     break;
                 case MessageClosePosition closePosition:
-                    this.BusinessObjects.positions.TryRemove(closePosition.PositionId, out _);
+                    this.OnMessageClosePosition(closePosition);
                     break;
                 case MessageTrade trade:
-                    this.BusinessObjects.trades[trade.TradeId ?? Guid.NewGuid().ToString("N")] = new Trade(trade, this);
+                    this.OnMessageTrade(trade);
+                    break;
+                case MessageDealTicket dealTicket:
+                    Core.Instance.Loggers.Log($"{dealTicket.Header}: {dealTicket.Text}", LoggingLevel.Info, this.Name);
                     break;
             }
 

@@ -9,4 +9,8 @@ public enum ConnectionState
     Disconnecting,
     Failed,
     RecoveryFailed,
+    Registered,
+    Release,
+
+    Fail = Failed,
 }

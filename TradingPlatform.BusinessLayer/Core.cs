@@ -40,6 +40,8 @@ public sealed partial class Core
             PartsLoader.LoadParts();
             this.Connections.Initialize();
             this.Strategies.Initialize();
+            this.Indicators.Initialize();
+            this.OrderPlacingStrategies.Initialize();
             this.IsInitialized = true;
         }
     }

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// The application's logger: keeps the entries of this run and raises NewLog for each; entries below
 /// CurrentLogLevel's importance are still kept (the level is a filter for listeners that ask for it).
 /// </summary>
-public sealed class LoggersManager
+public sealed partial class LoggersManager
 {
     private const int MAX_HISTORY = 10000;
     private readonly List<ApplicationLoggerEvent> history = new();

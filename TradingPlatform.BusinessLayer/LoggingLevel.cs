@@ -17,4 +17,5 @@ public enum LoggingLevel
     Important,
     LoadingHistory,
     DataLatency,
+    Application,
 }

@@ -10,6 +10,7 @@ namespace TradingPlatform.BusinessLayer;
 [ProtoInclude(102, typeof(Mark))]
 [ProtoInclude(103, typeof(DOMQuote))]
 [ProtoInclude(104, typeof(Level2Quote))]
+[ProtoInclude(105, typeof(DayBar))]
 public abstract partial class MessageQuote : Message
 {
     [ProtoMember(1)]

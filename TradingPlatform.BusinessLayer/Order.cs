@@ -50,6 +50,7 @@ public partial class Order
         this.LastUpdateTime = message.LastUpdateTime;
         this.PositionId = message.PositionId;
         this.Comment = message.Comment;
+        this.GroupId = message.GroupId;
         this.Updated?.Invoke(this);
     }
 

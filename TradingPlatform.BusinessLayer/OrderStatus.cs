@@ -10,4 +10,5 @@ public enum OrderStatus
     Refused,
     Inactive,
     Unspecified,
+    Rejected = Refused,
 }

@@ -5,4 +5,6 @@ public enum PingEnum
     Connected,
     Disconnected,
     ConnectionFailed,
+    Success = Connected,
+    OK = Connected,
 }

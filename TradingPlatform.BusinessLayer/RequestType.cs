@@ -8,4 +8,9 @@ public enum RequestType
     CancelOrder,
     ClosePosition,
     ExecuteCustom,
+    SearchSymbols,
+    GetSymbol,
+    GetOptionSeries,
+    GetStrikes,
+    GetFutureContracts,
 }

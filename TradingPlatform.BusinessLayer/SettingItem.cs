@@ -29,8 +29,20 @@ public abstract partial class SettingItem
     [ProtoMember(3)]
     public int SortIndex { get; set; }
 
-    /// <summary>The setting's value; each kind keeps it in its own type.</summary>
-    public abstract object Value { get; set; }
+    /// <summary>The setting's value; each kind keeps it in its own type (a kind without one keeps it here).</summary>
+    public virtual object Value
+    {
+        get => this.valueBase;
+        set
+        {
+            if (!this.IsValueTypeValid(value))
+                return;
+            var old = this.valueBase;
+            this.valueBase = value;
+            this.OnValueChanged(old, value);
+        }
+    }
+    private object valueBase;
 
     public event EventHandler<SettingItemValueChangedEventArgs> ValueChanged;
 
@@ -47,7 +59,10 @@ public abstract partial class SettingItem
     protected void OnValueChanged(object oldValue, object newValue)
     {
         if (!Equals(oldValue, newValue))
+        {
             this.ValueChanged?.Invoke(this, new SettingItemValueChangedEventArgs(this, oldValue, newValue));
+            this.OnPropertyChanged(nameof(this.Value));
+        }
     }
 
     public override string ToString() => $"{this.Name}: {this.Value}";

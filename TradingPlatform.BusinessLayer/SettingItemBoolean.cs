@@ -22,9 +22,9 @@ public partial class SettingItemBoolean : SettingItem
     public SettingItemBoolean()
     { }
 
-    public SettingItemBoolean(string name, bool value = default, int sortIndex = 0)
+    public SettingItemBoolean(string name, bool @checked = default, int sortIndex = 0)
         : base(name, sortIndex)
     {
-        this.value = value;
+        this.value = @checked;
     }
 }

@@ -4,11 +4,11 @@ namespace TradingPlatform.BusinessLayer;
 public sealed partial class StrategiesManager
 {
     private readonly object locker = new();
-    private ScriptInfo[] all = Array.Empty<ScriptInfo>();
+    private StrategyInfo[] all = Array.Empty<StrategyInfo>();
     private readonly List<Strategy> created = new();
 
     /// <summary>Every strategy class found in the parts.</summary>
-    public ScriptInfo[] All
+    public StrategyInfo[] All
     {
         get
         {
@@ -33,12 +33,12 @@ public sealed partial class StrategiesManager
 
     internal void Initialize()
     {
-        var infos = new List<ScriptInfo>();
+        var infos = new List<StrategyInfo>();
         foreach (var type in PartsLoader.FindTypes<Strategy>())
         {
             if (type.GetConstructor(Type.EmptyTypes) == null)
                 continue;
-            infos.Add(new ScriptInfo(type, ReadName(type)));
+            infos.Add(new StrategyInfo(type, ReadName(type)));
         }
 
         lock (this.locker)

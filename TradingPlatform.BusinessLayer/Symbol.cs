@@ -86,6 +86,7 @@ public partial class Symbol
         this.MaxLot = message.MaxLot;
         this.LotStep = message.LotStep;
         this.HistoryType = message.HistoryType;
+        this.TickSize = message.TickSize;
         if (message.ProductAssetId != null)
             this.Product = this.Connection?.BusinessObjects.GetOrCreateAsset(message.ProductAssetId) ?? new Asset(message.ProductAssetId);
         if (message.QuotingCurrencyAssetID != null)
@@ -130,6 +131,9 @@ public partial class Symbol
                 break;
             case Level2Quote level2:
                 this.newLevel2?.Invoke(this, level2, null);
+                break;
+            case DayBar dayBar:
+                this.OnDayBar(dayBar);
                 break;
         }
     }

@@ -1,5 +1,5 @@
 using T4;
-using T4.ChartDataReaderAggr;
+using static T4.ChartDataReaderAggr;
 
 namespace T4ChartDecoder;
 

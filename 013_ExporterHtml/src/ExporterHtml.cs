@@ -139,9 +139,9 @@ namespace ExporterHtml
                             // must be set whenever such a value occurs.
                             if (date.Kind != DateTimeKind.Utc)
                             {
-                                utcTime = Core.Instance.TimeUtils.ConvertFromTimeZoneToUTC(date, exporterParams.SourceTimezone.Value);
+                                utcTime = Core.Instance.TimeUtils.ConvertFromTimeZoneToUTC(date, exporterParams.SourceTimezone);
                             }
-                            var newTime = Core.Instance.TimeUtils.ConvertFromUTCToTimeZone(utcTime, exporterParams.DestinationTimezone.Value);
+                            var newTime = Core.Instance.TimeUtils.ConvertFromUTCToTimeZone(utcTime, exporterParams.DestinationTimezone);
                             // Ticks are copied into an Unspecified DateTime because a
                             // DateTimeOffset built from a Local or Utc kind must match that kind's
                             // offset; with Unspecified any offset is accepted.
@@ -149,7 +149,7 @@ namespace ExporterHtml
                             // The offset shown is the zone's base offset, so during daylight
                             // saving it can differ by the DST shift from the converted wall time,
                             // e.g. a +02:00 wall time labelled +01:00.
-                            var timeOffset = new DateTimeOffset(newLittleTime, exporterParams.DestinationTimezone.Value.TimeZoneInfo.BaseUtcOffset);
+                            var timeOffset = new DateTimeOffset(newLittleTime, exporterParams.DestinationTimezone.TimeZoneInfo.BaseUtcOffset);
                             cells.Add(timeOffset.ToString(exporterParams.DateTimePattern));
                             continue;
                         }

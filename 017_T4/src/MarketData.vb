@@ -206,10 +206,10 @@ Class MarketData
                        ProcessMarketHighLow(poMessage)
                    Case Else
                        ' Unknown types are logged by numeric value and otherwise ignored.
-                       ErrorTrace("MarketData::Message Unexpected MessageType: " & CInt(poMessage.MessageType))
+                       Tracing.ErrorTrace("MarketData::Message Unexpected MessageType: " & CInt(poMessage.MessageType))
                End Select
            Catch ex As Exception
-               ErrorTrace(String.Format("MarketData::Message Error: " & ex.ToString()))
+               Tracing.ErrorTrace(String.Format("MarketData::Message Error: " & ex.ToString()))
            End Try
        End Sub
 
@@ -232,7 +232,7 @@ Class MarketData
 
                ' Every response is logged as XML, including those whose key was blank and reached
                ' no market.
-               ErrorTrace("MarketData::MsgRTDMarketDetailsResponse: " & poMessage.ToXML)
+               Tracing.ErrorTrace("MarketData::MsgRTDMarketDetailsResponse: " & poMessage.ToXML)
 
            End If
        End Sub
@@ -310,7 +310,7 @@ Class MarketData
                    End If
                End If
            Catch ex As Exception
-               ErrorTrace(String.Format("MarketData::ProcessMarketHighLow Error: " & ex.ToString()))
+               Tracing.ErrorTrace(String.Format("MarketData::ProcessMarketHighLow Error: " & ex.ToString()))
            End Try
        End Sub
 

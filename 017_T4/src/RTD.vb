@@ -563,7 +563,7 @@ Public Class RTD
         Tracing.InfoTrace("RTDServer::moConnection_Connected: Connection Established")
         ' The fingerprint is sent first. ToT4 then reports "Verifying" until a connection
         ' message with Verified set raises ConnectionVerified.
-        Dim lsToken As String = FingerPrint.FingerPrint
+        Dim lsToken As String = FingerPrint.Value()
         'Once the connection is established, send the Fingerprint to the T4 server
         SendMessage(New Messages.MsgRTDConnection("Fingerprint", _
                                  False, _

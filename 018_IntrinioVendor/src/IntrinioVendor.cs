@@ -339,7 +339,7 @@ namespace IntrinioVendor
 
             try
             {
-                var response = _indexApi.SearchEconomicIndices(requestParameters.FilterName, searchLimit);
+                var response = _indexApi.SearchSicIndices(requestParameters.FilterName, searchLimit);
 
                 foreach (var sicIndexSummary in response.Indices)
                 {

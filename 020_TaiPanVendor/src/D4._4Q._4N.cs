@@ -9,7 +9,7 @@ namespace TaiPanVendor;
 /// Class used to cache symbol, last trade, full quote and day bar instances for a symbol.
 /// Subscribe types are used to denote which subscription types are requested for the Symbol.
 /// </summary>
-class TaiPanSymbolItem
+partial class TaiPanSymbolItem
 {
 	public readonly System.Collections.Generic.List<SubscribeQuoteType> SubscribeTypes;
 	public TPRSymbol Symbol { get; private set; }

@@ -28,10 +28,10 @@ namespace TaiPanVendor
         private readonly Ping _ping;
         private const string PING_HOST = @"feed.quotes.example";
 
-		private readonly ConcurrentDictionary<int, TaiPanSymbolData> _subscribedSymbols;
+		private readonly ConcurrentDictionary<int, TaiPanSymbolItem> _subscribedSymbols;
 
 		public delegate void Delegate_OnSubscribedSymbolUpdated(TPRSymbol symbol, TaiPanQuoteItem quoteItem);
-		public delegate void Delegate_OnLastPriceUpdated(TaiPanFeedItem tradeItem);
+		public delegate void Delegate_OnLastPriceUpdated(TaiPanLastItem tradeItem);
 		public delegate void Delegate_OnDayBarUpdated(TaiPanDayBarItem dayBarItem);
 		public delegate void Delegate_OnOrderBookUpdated(TaiPanOrderBook book);
 
@@ -48,7 +48,7 @@ namespace TaiPanVendor
 
             _serverConnection = new TPRServerConnection(DEFAULT_CLIENT_ID);
             _serverConnection.ClientLanguage = TPRClientLanguages.English;
-            _subscribedSymbols = new ConcurrentDictionary<int, TaiPanSymbolData>();
+            _subscribedSymbols = new ConcurrentDictionary<int, TaiPanSymbolItem>();
 
             _ping = new Ping();
         }
@@ -129,7 +129,7 @@ namespace TaiPanVendor
         /// The symbol type is mapped to decide whether expired futures need filtering; every other
         /// type is returned unfiltered.
         /// </summary>
-        private List<TPRSymbol> SearchSymbols(string pattern, long symbolType, long securityType, CancellationToken cancelToken, TPRSearchTypes searchType = TPRSearchTypes.SearchTypeCodeOrTitle)
+        internal List<TPRSymbol> SearchSymbols(string pattern, long symbolType, long securityType, CancellationToken cancelToken, TPRSearchTypes searchType = TPRSearchTypes.SearchTypeCodeOrTitle)
         {
             var symbols = new List<TPRSymbol>();
 
@@ -264,11 +264,11 @@ namespace TaiPanVendor
         {
 			// The first subscription of any type for a symbol creates its cached data.
 			if (!_subscribedSymbols.TryGetValue(symbol.SymbolNo, out var subscribedSymbol))
-				_subscribedSymbols.TryAdd(symbol.SymbolNo, subscribedSymbol = new TaiPanSymbolData(symbol));
+				_subscribedSymbols.TryAdd(symbol.SymbolNo, subscribedSymbol = new TaiPanSymbolItem(symbol));
 
             // The feed subscription is made once per symbol, and cached last price, quote and day
             // bar are pushed right away so subscribers get an initial state.
-            if (subscribedSymbol.CurrentSubscriptions.Count == 0)
+            if (subscribedSymbol.SubscribeTypes.Count == 0)
             {
                 _feed.SubscribeSymbol(symbol.SymbolNo);
                 OnLastPriceUpdated?.Invoke(subscribedSymbol.LastItem);
@@ -278,9 +278,9 @@ namespace TaiPanVendor
 
 			// Repeating a subscription type is ignored, so a Level2 snapshot is sent only on its
 			// first subscription.
-			if (!subscribedSymbol.CurrentSubscriptions.Contains(subscribeType))
+			if (!subscribedSymbol.SubscribeTypes.Contains(subscribeType))
             {
-				subscribedSymbol.CurrentSubscriptions.Add(subscribeType);
+				subscribedSymbol.SubscribeTypes.Add(subscribeType);
 
                 if (subscribeType == SubscribeQuoteType.Level2)
                 {
@@ -310,12 +310,12 @@ namespace TaiPanVendor
 			if (!_subscribedSymbols.TryGetValue(symbol.SymbolNo, out var subscribedSymbol))
 				return;
 
-			if (subscribedSymbol.CurrentSubscriptions.Contains(subscribeType))
-				subscribedSymbol.CurrentSubscriptions.Remove(subscribeType);
+			if (subscribedSymbol.SubscribeTypes.Contains(subscribeType))
+				subscribedSymbol.SubscribeTypes.Remove(subscribeType);
 
 			// The feed subscription is dropped only when the last subscription type for the symbol
 			// is removed.
-			if (subscribedSymbol.CurrentSubscriptions.Count == 0)
+			if (subscribedSymbol.SubscribeTypes.Count == 0)
 			{
 				_subscribedSymbols.Remove(symbol.SymbolNo, out subscribedSymbol);
 				_feed.UnsubscribeSymbol(symbol.SymbolNo);
@@ -371,7 +371,7 @@ namespace TaiPanVendor
 									break;
 							}
 
-							if (subscribedSymbol.UpdateQuoteItem(askQuote, askVolume, bidQuote, bidVolume, time,
+							if (subscribedSymbol.UpdateQuote(askQuote, askVolume, bidQuote, bidVolume, time,
 									out var quote))
 							{
 								OnSubscribedSymbolUpdated?.Invoke(subscribedSymbol.Symbol, quote);

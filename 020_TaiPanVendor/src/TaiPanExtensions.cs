@@ -5,9 +5,9 @@ using TradingPlatform.BusinessLayer;
 namespace TaiPanVendor;
 
 
-    public static class TaiPanExtensions
+    public static partial class TaiPanExtensions
     {
-        public static SymbolType GetSymbolType(int securityType)
+        public static SymbolType GetSymbolType(this int securityType)
         {
             var tSymbolType = MapTPRSymbolType(securityType);
 
@@ -23,7 +23,7 @@ namespace TaiPanVendor;
             };
         }
 
-        public static TaiPanSymbolType MapTPRSymbolType(int securityType)
+        public static TaiPanSymbolType MapTPRSymbolType(this int securityType)
         {
             // Values not defined in TaiPanSymbolType map to Unknown instead of an undefined enum
             // value.
@@ -39,7 +39,7 @@ namespace TaiPanVendor;
 		/// </summary>
 		public static DateTime ConvertTimeToUTC(this DateTime time)
 		{
-            var localServerTimeZone = TimeZoneInfo.FindSystemTimeZoneById("Europe/Stuttgart");
+            var localServerTimeZone = TimeZoneInfo.FindSystemTimeZoneById("Europe/Berlin");
 		
             return TimeZoneInfo.ConvertTimeToUtc(time, localServerTimeZone);
         }
@@ -50,7 +50,7 @@ namespace TaiPanVendor;
 		/// </summary>
 		public static DateTime ConvertTimeToLocalServerTime(this DateTime time)
 		{
-			var localServerTimeZone = TimeZoneInfo.FindSystemTimeZoneById("Europe/Stuttgart");
+			var localServerTimeZone = TimeZoneInfo.FindSystemTimeZoneById("Europe/Berlin");
 			return TimeZoneInfo.ConvertTimeFromUtc(time, localServerTimeZone);
 		}
 	}

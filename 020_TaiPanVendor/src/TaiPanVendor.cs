@@ -169,7 +169,7 @@ namespace TaiPanVendor
         }
 
         #region Callbacks
-        private void CallBack_OnQuoteData(TPRSymbol symbol, TaiPanQuoteData data)
+        private void CallBack_OnQuoteData(TPRSymbol symbol, TaiPanQuoteItem data)
         {
             PushMessage(new Quote
             (
@@ -182,7 +182,7 @@ namespace TaiPanVendor
             ));
         }
 
-        private void CallBack_OnTimeAndSalesData(TaiPanTimeAndSalesData data)
+        private void CallBack_OnTimeAndSalesData(TaiPanLastItem data)
         {
             // The Buy, Sell, NotSet and None values map one to one. Any other value leaves the
             // platform's default flag on the trade.
@@ -207,7 +207,7 @@ namespace TaiPanVendor
             PushMessage(trade);
         }
 
-        private void CallBack_OnIndicatorData(MessageIndicator message)
+        private void CallBack_OnIndicatorData(TaiPanDayBarItem message)
         {
             var dayBar = new DayBar(message.SymbolId, message.Time);
 

@@ -1073,7 +1073,7 @@ Public Class FIXUtil
     Dim loMessages As New List(Of MsgFIXRoot)
 
     If Not String.IsNullOrWhiteSpace(psFileData) Then
-      Dim laLines() As String = psFileData.Split(pcLineFeed, StringSplitOptions.None)
+      Dim laLines() As String = psFileData.Split({pcLineFeed}, StringSplitOptions.None)
       For Each lsLine As String In laLines
         Dim lsType As String = GetTagValue(lsLine, "35")
         Dim lsData As String = RemoveTag(lsLine, "35")
@@ -1812,7 +1812,7 @@ Public Class FIXUtil
           If Not String.IsNullOrWhiteSpace(psDetails) Then
             ' Empty entries are kept, so "100;;200" gives three strikes with an empty middle one,
             ' and Strikes() joins them back to the same text.
-            msStrikes = psDetails.Split(msStrikeSeparator, StringSplitOptions.None)
+            msStrikes = psDetails.Split({msStrikeSeparator}, StringSplitOptions.None)
           End If
 
         Case ContractType.Future

@@ -342,7 +342,7 @@ Public Class Message
   End Property
 
 #Region " GetMessageFromMessageType "
-  Public Shared Function GetMessageFromMessageType(ByVal penMsgType As Global.T4.MessageType, ByVal piMsgVer As Int16, ByVal pbData() As Byte) As Message
+  Public Shared Function GetMessageFromMessageType(ByVal penMsgType As MessageType, ByVal piMsgVer As Int16, ByVal pbData() As Byte) As Message
     Return GetMessageFromMessageType(CShort(penMsgType), piMsgVer, pbData)
   End Function
   Public Shared Function GetMessageFromMessageType(ByVal piMsgType As Short, ByVal piMsgVer As Int16, ByVal pbData() As Byte) As Message
@@ -1030,6 +1030,7 @@ Public Class Message
 			Case 7044 : oMsg = New MsgCFEPITCHOpenInterest(piMsgVer, pbData)
 
 			'MIAX Onyx
+#If NET8_0_OR_GREATER Then ' the MIAX Onyx messages are built for .NET 8 only
 			Case 7100 : oMsg = New MIAXOnyxAppV1.MsgMIAXOnyxSimpleInstrumentDefinition(piMsgVer, pbData)
 			Case 7101 : oMsg = New MIAXOnyxAppV1.MsgMIAXOnyxComplexInstrumentDefinition(piMsgVer, pbData)
 			Case 7102 : oMsg = New MIAXOnyxAppV1.MsgMIAXOnyxSystemState(piMsgVer, pbData)
@@ -1044,6 +1045,7 @@ Public Class Message
 			Case 7111 : oMsg = New MIAXOnyxAppV1.MsgMIAXOnyxDeleteOrder(piMsgVer, pbData)
 			Case 7112 : oMsg = New MIAXOnyxAppV1.MsgMIAXOnyxOrderExecution(piMsgVer, pbData)
 			Case 7113 : oMsg = New MIAXOnyxAppV1.MsgMIAXOnyxTradeCancel(piMsgVer, pbData)
+#End If
 
 			Case 8000 : oMsg = New MsgRTDConnection(piMsgVer, pbData)
       Case 8001 : oMsg = New MsgRTDAccountNotify(piMsgVer, pbData)

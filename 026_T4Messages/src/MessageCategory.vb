@@ -9,4 +9,5 @@ Public Enum MessageCategory As Integer
     Misc = 8
     Automation = 16
     RTD = 32
+    MarketData = Depth
 End Enum

@@ -9,7 +9,7 @@ Imports Systems_T4
 ''' subclass's ParseTag overloads, and reports any tag that no overload accepts.
 ''' </summary>
 Public MustInherit Class MsgFIXRoot
-    Inherits T4.Message
+    Inherits Message
 
     Private Const mciMessageVersion As Int16 = 1
     ''' <summary>

@@ -75,9 +75,9 @@ Public Class MsgFirmContractData
                 ' other value is sent as its own number and must fit in a byte. ParseMessageBytes
                 ' maps the codes back, so both sides must change together.
                 Select Case loExpiry.Deleted
-                    Case MessageTypes.Deleted.False
+                    Case T4.Deleted.False
                         WriteInt(loWriter, -127, IntSize.Byte)
-                    Case MessageTypes.Deleted.True
+                    Case T4.Deleted.True
                         WriteInt(loWriter, -128, IntSize.Byte)
                     Case Else
                         WriteInt(loWriter, CInt(loExpiry.Deleted), IntSize.Byte)
@@ -126,9 +126,9 @@ Public Class MsgFirmContractData
 
                 Select Case lnDeleted
                     Case -127
-                        loNewExpiry.Deleted = MessageTypes.Deleted.False
+                        loNewExpiry.Deleted = T4.Deleted.False
                     Case -128
-                        loNewExpiry.Deleted = MessageTypes.Deleted.True
+                        loNewExpiry.Deleted = T4.Deleted.True
                     Case Else
                         loNewExpiry.Deleted = lnDeleted
                 End Select

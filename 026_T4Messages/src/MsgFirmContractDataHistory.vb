@@ -139,7 +139,7 @@ Public Class MsgFirmContractDataHistory
 
   Protected Overrides Function BuildMessageXML() As String
     Dim Doc As New XmlDocument
-    Dim Node As XmlNode = Doc.CreateNode(CInt(XmlNodeType.Element), Me.MessageType.ToString, "")
+    Dim Node As XmlNode = Doc.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
     Doc.AppendChild(Node)
 
     XMLUtil.SaveAttribute(Node, "FirmID", Me.FirmID)

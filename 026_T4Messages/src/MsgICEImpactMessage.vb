@@ -28,7 +28,7 @@ Public Class MsgICEImpactFuturesStrategyDefinition
 
     Public Overrides ReadOnly Property ContractType As ContractType
         Get
-            Return messages.ContractType.Future
+            Return ContractType.Future
         End Get
     End Property
 

@@ -39,7 +39,7 @@ Public Class MsgICEImpactNewFuturesStrategyDefinition
     ''' </summary>
     Public Overrides ReadOnly Property ContractType As ContractType
         Get
-            Return Enums.ContractType.Strategy_Futures
+            Return T4.ContractType.Strategy_Futures
         End Get
     End Property
     ''' <summary>

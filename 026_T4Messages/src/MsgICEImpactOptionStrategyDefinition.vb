@@ -30,7 +30,7 @@ Public Class MsgICEImpactOptionStrategyDefinition
     ''' </summary>
     Public Overrides ReadOnly Property ContractType As ContractType
         Get
-            Return Messages.ContractType.Option
+            Return ContractType.Option
         End Get
     End Property
 

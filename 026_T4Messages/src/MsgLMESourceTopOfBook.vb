@@ -8,7 +8,7 @@ Imports T4.Extensions
 ''' It is marked non-CLS-compliant because it exposes UInteger fields.
 ''' </summary>
 <CLSCompliant(False)>
-<LMESourceMessageType(355, MessageType.LMESourceTopOfBook)>
+<LMESource.LMESourceMessageType(355, MessageType.LMESourceTopOfBook)>
 Public Class MsgLMESourceTopOfBook
     Inherits MsgLMESource
 

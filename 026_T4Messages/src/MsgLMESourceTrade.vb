@@ -7,7 +7,7 @@ Imports T4.Extensions
 ''' A single trade for one order book. The attribute ties source type 350 to LMESourceTrade.
 ''' </summary>
 <CLSCompliant(False)>
-<LMESourceMessageType(350, MessageType.LMESourceTrade)>
+<LMESource.LMESourceMessageType(350, MessageType.LMESourceTrade)>
 Public Class MsgLMESourceTrade
     Inherits MsgLMESource
 

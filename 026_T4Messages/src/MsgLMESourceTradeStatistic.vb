@@ -8,7 +8,7 @@ Imports T4.Extensions
 ''' source type 352 to LMESourceTradeStatistic.
 ''' </summary>
 <CLSCompliant(False)>
-<LMESourceMessageType(352, MessageType.LMESourceTradeStatistic)>
+<LMESource.LMESourceMessageType(352, MessageType.LMESourceTradeStatistic)>
 Public Class MsgLMESourceTradeStatistic
     Inherits MsgLMESource
 

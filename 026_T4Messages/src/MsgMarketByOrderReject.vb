@@ -80,7 +80,7 @@ Public Class MsgMarketByOrderReject
             MarketID = ReadShortString(oReader)
         End If
         Time = Read7BitDatetime(oReader)
-        Me.Mode = CType(Read7BitInt(oReader), T4.Messages.MarketMode)
+        Me.Mode = CType(Read7BitInt(oReader), T4.MarketMode)
 
     End Sub
 

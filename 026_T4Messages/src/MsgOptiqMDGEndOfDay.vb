@@ -65,7 +65,7 @@ Public Class MsgOptiqMDGEndOfDay
                 ' tag number and name but not the value, so repeats of one tag with differing
                 ' values share a key.
                 If Not String.IsNullOrEmpty(psValue) Then
-                    Call EmailTraceOnce(Per.Day, $"MsgOptiqMDGEndOfDay.ParseTag(), Tag={piTag}, TagName={psTagName}",
+                    Call Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGEndOfDay.ParseTag(), Tag={piTag}, TagName={psTagName}",
                                     "MsgOptiqMDGEndOfDay.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
                 End If
         End Select

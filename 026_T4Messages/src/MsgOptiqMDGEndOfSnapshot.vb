@@ -65,7 +65,7 @@ Public Class MsgOptiqMDGEndOfSnapshot
                 ' Unknown tags with an empty value are dropped silently. The trace key omits
                 ' the value, so differing values of one unexpected tag share a key.
                 If Not String.IsNullOrEmpty(psValue) Then
-                    Call EmailTraceOnce(Per.Day, $"MsgOptiqMDGEndOfSnapshot.ParseTag(), Tag={piTag}, TagName={psTagName}",
+                    Call Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGEndOfSnapshot.ParseTag(), Tag={piTag}, TagName={psTagName}",
                                     "MsgOptiqMDGEndOfSnapshot.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
                 End If
         End Select

@@ -112,7 +112,7 @@ Public Class MsgOptiqMDGExchange
                 ' tag number and name but not the value, so repeats of one tag with differing
                 ' values share a key.
                 If Not String.IsNullOrEmpty(psValue) Then
-                    Call EmailTraceOnce(Per.Day, $"MsgOptiqMDGExchange.ParseTag(), Tag={piTag}, TagName={psTagName}",
+                    Call Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGExchange.ParseTag(), Tag={piTag}, TagName={psTagName}",
                                     "MsgOptiqMDGExchange.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
                 End If
         End Select

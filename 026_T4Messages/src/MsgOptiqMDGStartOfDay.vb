@@ -51,7 +51,7 @@ Public Class MsgOptiqMDGStartOfDay
         ' An unknown tag with an empty value is dropped silently; a non-empty one goes to
         ' EmailTraceOnce with Per.Day, keyed by class, tag number and tag name.
         If Not String.IsNullOrEmpty(psValue) Then
-          EmailTraceOnce(Per.Day, $"MsgOptiqMDGStartOfDay.ParseTag(), Tag={piTag}, TagName={psTagName}",
+          Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGStartOfDay.ParseTag(), Tag={piTag}, TagName={psTagName}",
                           "MsgOptiqMDGFullTradeInformation.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
         End If
 

@@ -47,7 +47,7 @@ Public Class MsgOptiqMDGStartOfSnapshot
         ' Empty unknown tags are ignored; non-empty ones are reported with Per.Day, keyed by tag
         ' number and name.
         If Not String.IsNullOrEmpty(psValue) Then
-          EmailTraceOnce(Per.Day, $"MsgOptiqMDGStartOfSnapshot.ParseTag(), Tag={piTag}, TagName={psTagName}",
+          Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGStartOfSnapshot.ParseTag(), Tag={piTag}, TagName={psTagName}",
                           "MsgOptiqMDGFullTradeInformation.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
         End If
 

@@ -77,7 +77,7 @@ Public Class MsgOptiqMDGStatistics
 
       Case Else
         If Not String.IsNullOrEmpty(psValue) Then
-          EmailTraceOnce(Per.Day, $"MsgOptiqMDGStatistics.ParseTag(), Tag={piTag}, TagName={psTagName}",
+          Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGStatistics.ParseTag(), Tag={piTag}, TagName={psTagName}",
                           "MsgOptiqMDGFullTradeInformation.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
         End If
 

@@ -133,7 +133,7 @@ Public Class MsgOptiqMDGStrategyStandingData
 
       Case Else
         If Not String.IsNullOrEmpty(psValue) Then
-          EmailTraceOnce(Per.Day, $"MsgOptiqMDGStrategyStandingData.ParseTag(), Tag={piTag}, TagName={psTagName}",
+          Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGStrategyStandingData.ParseTag(), Tag={piTag}, TagName={psTagName}",
                           "MsgOptiqMDGFullTradeInformation.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
         End If
 

@@ -69,7 +69,7 @@ Public Class MsgOptiqMDGTechnicalNotification
         ' Empty unknown tags pass silently. Non-empty ones are reported with Per.Day, keyed by
         ' tag number and name, and parsing goes on because True is still returned.
         If Not String.IsNullOrEmpty(psValue) Then
-          EmailTraceOnce(Per.Day, $"MsgOptiqMDGTechnicalNotification.ParseTag(), Tag={piTag}, TagName={psTagName}",
+          Tracing.EmailTraceOnce(Per.Day, $"MsgOptiqMDGTechnicalNotification.ParseTag(), Tag={piTag}, TagName={psTagName}",
                           "MsgOptiqMDGFullTradeInformation.ParseTag(), Tag={0}, TagName={1}, Value={2} not expected for this message.", piTag, psTagName, psValue)
         End If
 

@@ -38,20 +38,20 @@ Public Class MsgOrderUpdateD
 	Public SessionID As String         ' New in version 52194
 	Public AppID As String             ' New in version 54137
 	Public AppName As String           ' New in version 54137
-	Public BuySell As Messages.BuySell
-	Public PriceType As Messages.PriceType
-	Public TimeType As Messages.TimeType
+	Public BuySell As BuySell
+	Public PriceType As PriceType
+	Public TimeType As TimeType
 	Public CurrentVolume As Int32
 	Public CurrentLimitPrice As Price?
 	Public CurrentStopPrice As Price?      ' Renamed from CurrentAuxPrice in Version 7
 	Public NewVolume As Int32
 	Public NewLimitPrice As Price?
 	Public NewStopPrice As Price?          ' AuxPrice split into Limit and Stop
-	Public OpenClose As Messages.OpenClose
+	Public OpenClose As OpenClose
 	Public AccountNumber As String
-	Public CTI As Messages.CTI
-	Public Origin As Messages.Origin
-	Public AccountCode As Messages.AccountCode
+	Public CTI As CTI
+	Public Origin As Origin
+	Public AccountCode As AccountCode
 	Public MemberAllocation As String
 	Public TraderAllocation As String
 	Public CustomerReference As String
@@ -61,7 +61,7 @@ Public Class MsgOrderUpdateD
 	Public AvgPriceGroupID As String
 	Public ClearingTradePriceType As ClearingTradePriceType
 	' End version 3
-	Public BillingFee As Messages.BillingFee
+	Public BillingFee As BillingFee
 	Public OmnibusAccount As String
 	Public ExecutingGroupID As String
 	Public Tag As String

@@ -133,7 +133,7 @@ Public Class MsgUserContractData
 
   Protected Overrides Function BuildMessageXML() As String
     Dim xmlDoc As New XmlDocument
-    Dim Node As XmlNode = xmlDoc.CreateNode(CInt(XmlNodeType.Element), Me.MessageType.ToString, "")
+    Dim Node As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
     xmlDoc.AppendChild(Node)
 
     XMLUtil.SaveAttribute(Node, "UserID", Me.UserID)

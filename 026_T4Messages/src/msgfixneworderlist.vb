@@ -149,7 +149,7 @@ Public Class MsgFIXNewOrderList
         ' Header tags go straight into the list fields. Order tags go to the order that
         ' Orders.GetActive returns for the tag, and allocation tags go one level deeper into that
         ' order's Allocs.
-        Select Case CType(piTag, FixTag)
+        Select Case piTag
             Case FixTag.ListID
                 ListID = psValue
             Case FixTag.BidType

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.ExecutionEntity.Core;
 using TradingPlatform.BusinessLayer.Modules;
 using LocalBracketsPlacingStrategy.Models;
 using LocalBracketsPlacingStrategy.Processors;

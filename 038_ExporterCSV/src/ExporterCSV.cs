@@ -104,17 +104,17 @@ namespace ExporterCSV
                                         DateTime dateTime = date;
                                         if (date.Kind != DateTimeKind.Utc)
                                         {
-                                            dateTime = Core.Instance.TimeUtils.ConvertFromTimeZoneToUTC(date, exporterParams.SourceTimezone.Value);
+                                            dateTime = Core.Instance.TimeUtils.ConvertFromTimeZoneToUTC(date, exporterParams.SourceTimezone);
                                         }
 
                                         //conversion from UTC to destination timezone
-                                        dateTime = Core.Instance.TimeUtils.ConvertFromUTCToTimeZone(dateTime, exporterParams.DestinationTimezone.Value);
+                                        dateTime = Core.Instance.TimeUtils.ConvertFromUTCToTimeZone(dateTime, exporterParams.DestinationTimezone);
                                         // The offset is the zone's base offset, so daylight saving
                                         // is not reflected in the written offset. The ticks are
                                         // re-wrapped as Unspecified because a DateTimeOffset built
                                         // from a Local or Utc DateTime must match that kind's
                                         // offset.
-                                        var offset = new DateTimeOffset(new DateTime(dateTime.Ticks, DateTimeKind.Unspecified), exporterParams.DestinationTimezone.Value.TimeZoneInfo.BaseUtcOffset);
+                                        var offset = new DateTimeOffset(new DateTime(dateTime.Ticks, DateTimeKind.Unspecified), exporterParams.DestinationTimezone.TimeZoneInfo.BaseUtcOffset);
                                         stringBuilder.Append(FormatCell(offset.ToString(exporterParams.DateTimePattern), separator));
                                     }
                                     else

@@ -283,7 +283,7 @@ namespace OrdersGridPlacingStrategy
                     {
                         // Example: quantity 1, 3 orders, lot step 0.1 gives 0.3 per level, so the
                         // grid totals 0.9, not the full quantity.
-                        var flat = Utils.CoreMath.RoundToIncrement(request.Quantity / ordersCount, request.Symbol.LotStep);
+                        var flat = CoreMath.RoundToIncrement(request.Quantity / ordersCount, request.Symbol.LotStep);
                         if (flat < request.Symbol.MinLot)
                             return false;
 
@@ -303,7 +303,7 @@ namespace OrdersGridPlacingStrategy
                         for (var i = 0; i < progressionItems.Length - 1; i++)
                         {
                             var item = progressionItems[i];
-                            var itemValue = Utils.CoreMath.RoundToIncrement(item, request.Symbol.LotStep);
+                            var itemValue = CoreMath.RoundToIncrement(item, request.Symbol.LotStep);
 
                             if (itemValue < request.Symbol.MinLot)
                                 return false;
@@ -331,7 +331,7 @@ namespace OrdersGridPlacingStrategy
                         for (int i = 0, j = quantities.Length - 1; i < progressionItems.Length - 1 && j > 0; i++, j--)
                         {
                             var item = progressionItems[i];
-                            var itemValue = Utils.CoreMath.RoundToIncrement(item, request.Symbol.LotStep);
+                            var itemValue = CoreMath.RoundToIncrement(item, request.Symbol.LotStep);
 
                             if (itemValue < request.Symbol.MinLot)
                                 return false;

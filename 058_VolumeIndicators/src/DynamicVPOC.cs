@@ -5,7 +5,6 @@ using System.Threading;
 using System.Threading.Tasks;
 
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.ExecutionEntity.Core;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.IntervalGeneration;
 

@@ -209,7 +209,7 @@ namespace VolumeIndicators
 			gr.SetClip(oldRect);
 		}
 
-		private void DrawLabel(Graphics gr, Chart.IChartWindow window, Font font, ref RectangleF rectangle, string prefix, double value, double priceY, float priceYOffsetPx)
+		private void DrawLabel(Graphics gr, TradingPlatform.BusinessLayer.Chart.IChartWindow window, Font font, ref RectangleF rectangle, string prefix, double value, double priceY, float priceYOffsetPx)
 		{
 			var brush = this.GetBrush(value);
 

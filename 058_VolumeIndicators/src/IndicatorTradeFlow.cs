@@ -445,7 +445,7 @@ namespace VolumeIndicators
 
             // The limit is rechecked on every pass because removing a trade also reduces the
             // spacing term by one gap.
-            while (totalTradesSize >= CurrentChart.MainWindow.ClientRectangle.Width * 1.1 - circleDistance * (trades.Count - 1))
+            while (totalTradesSize >= CurrentChart?.MainWindow.ClientRectangle.Width * 1.1 - circleDistance * (trades.Count - 1))
             {
                 totalTradesSize -= trades[trades.Count - 1].circleDiameter;
                 trades.RemoveAt(trades.Count - 1);

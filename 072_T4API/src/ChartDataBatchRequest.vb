@@ -517,7 +517,7 @@ Friend Class ChartDataBatchRequest
                 Exit Sub
             End If
         Else
-            Tracing.InfoTrace("ChartDataBatchRequest.ProcessMessage(), {0}, Chart data received for TradeDates: {1:MM/dd/yyyy} to {2:MM/dd/yyyy}, NoCache: {3}", Me.msRequestID, poMsg.TradeDateStart, poMsg.TradeDateEnd, (poMsg.Flags And MsgChartDataResponseBase.ResponseFlags.NoCache) = MsgChartDataResponseBase.ResponseFlags.NoCache)
+            Tracing.InfoTrace("ChartDataBatchRequest.ProcessMessage(), {0}, Chart data received for TradeDates: {1:MM/dd/yyyy} to {2:MM/dd/yyyy}, NoCache: {3}", Me.msRequestID, poMsg.TradeDateStart, poMsg.TradeDateEnd, (poMsg.Flags And ChartDataResponseFlags.NoCache) = ChartDataResponseFlags.NoCache)
         End If
 
         ' ** Remove the returned request from the pending request hash
@@ -533,7 +533,7 @@ Friend Class ChartDataBatchRequest
         Me.moProcessedDates = Me.moProcessedDates.Expanded(New DateRange(poMsg.TradeDateStart, poMsg.TradeDateEnd))
 
         ' ** Cache the data
-        If (poMsg.Flags And MsgChartDataResponseBase.ResponseFlags.NoCache) <> MsgChartDataResponseBase.ResponseFlags.NoCache AndAlso _
+        If (poMsg.Flags And ChartDataResponseFlags.NoCache) <> ChartDataResponseFlags.NoCache AndAlso _
            Not Me.moLocalCache Is Nothing Then
             ' ** The new data is cached in batches based on the latest cached date.
             Dim loCacheDateRange As DateRange = DateRange.Empty

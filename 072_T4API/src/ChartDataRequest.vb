@@ -10,8 +10,8 @@ Public Interface IChartDataRequest
     ReadOnly Property RequestedDataType As ChartDataType
     ReadOnly Property RequestID As String
     ReadOnly Property StatusMessage As String
-    ReadOnly Property TradeDatesRequested() As API.DateRange
-    ReadOnly Property TradeDatesProcessed() As API.DateRange
+    ReadOnly Property TradeDatesRequested() As DateRange
+    ReadOnly Property TradeDatesProcessed() As DateRange
     ReadOnly Property RequestedStartTime() As Date
     ReadOnly Property RequestedEndTime() As Date
 

@@ -815,7 +815,7 @@ Public Class ContractRelationList
     ''' </summary>
     Friend Function GetUnderlyingFuture() As ContractRelation
         For Each oRelation In Me
-            If oRelation.ContractType = Messages.ContractType.Future _
+            If oRelation.ContractType = T4.ContractType.Future _
                 AndAlso oRelation.StartDate < Host.RemoteTime _
                 AndAlso oRelation.EndDate > Host.RemoteTime _
                 AndAlso oRelation.Priority >= 5 Then
@@ -828,7 +828,7 @@ Public Class ContractRelationList
     Public Function GetOptionsRelations() As List(Of ContractRelation)
         Dim oList As New List(Of ContractRelation)
         For Each oItem As ContractRelation In Me
-            If oItem.ContractType = Messages.ContractType.Option AndAlso oItem.Priority >= 5 Then
+            If oItem.ContractType = T4.ContractType.Option AndAlso oItem.Priority >= 5 Then
                 oList.Add(oItem)
             End If
         Next

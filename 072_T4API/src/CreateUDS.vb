@@ -30,7 +30,7 @@ Public Class CreateUDS
     Private mbSent As Boolean = False
     Friend Response As New MsgCreateUDSResponse
 
-    Private ReadOnly OrderSource As OrderSource = API.OrderSource.Api
+    Private ReadOnly OrderSource As OrderSource = T4.OrderSource.API
 
     Public Event RequestComplete(poStrategy As CreateUDS)
 

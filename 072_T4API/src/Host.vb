@@ -301,7 +301,7 @@ Public Class Host
 
         Try
             ' The MACAddress field is filled with the fingerprint value.
-            poMessage.MACAddress = FingerPrint.FingerPrint()
+            poMessage.MACAddress = FingerPrint.Value()
         Catch ex As Exception
             Trace.WriteLine("Host::GetClientIPAndMacAddress FingerPrint Error: " & ex.ToString, "T4API")
         End Try
@@ -964,7 +964,7 @@ Public Class Host
         ' or unparsable response moves on to the next provider, and Nothing is returned if all
         ' fail.
         Dim servers As List(Of BestInternetProvider.InternetProvider) = BestInternetProvider.GetInternetProviderList(True)
-        For Each server In servers
+        For Each server As BestInternetProvider.InternetProvider In servers
             Dim serverURL As String = server.GetServerURL(menServer)
 
             Dim sURL As String = String.Format("{0}/Servers/{1}", serverURL, psFilename)

@@ -130,7 +130,7 @@ Class HostConnection
 
     Private Sub SetupConnection(Optional ByVal pbAdmin As Boolean = False, Optional penLoginResult As LoginResult = LoginResult.ClientRequest)
         If mbIsDisposed Then
-            ErrorTrace("HostConnection.SetUpConnection(), Object has been disposed.")
+            Tracing.ErrorTrace("HostConnection.SetUpConnection(), Object has been disposed.")
 
             Exit Sub
         End If
@@ -313,7 +313,7 @@ Class HostConnection
 
     Friend Sub Start()
         If mbIsDisposed Then
-            ErrorTrace("HostConnection.Start(), Object has been disposed.")
+            Tracing.ErrorTrace("HostConnection.Start(), Object has been disposed.")
 
             Exit Sub
         End If

@@ -683,7 +683,7 @@ Public Class MarketData
     Public Function GetContract(ByVal psExchangeID As String, ByVal psContractID As String) As Contract
         ' Returns Nothing if either the exchange or the contract is not loaded. Nothing is
         ' requested from the server.
-        Dim loExchange As Exchange = moExchanges.Item(psExchangeID)
+        Dim loExchange As Exchange = moExchanges(psExchangeID)
 
         If loExchange Is Nothing Then
             Return Nothing

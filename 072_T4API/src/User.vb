@@ -155,7 +155,7 @@ Public Class User
         End If
         loMessage.FirstLogin = mbFirstLogin
         loMessage.AdditionalUser = False
-        loMessage.APISystem = API.APISystem.Configurator
+        loMessage.APISystem = T4.APISystem.Configurator
         Return loMessage
     End Function
 
@@ -345,7 +345,7 @@ Public Class User
             Throw New ArgumentNullException("poCallback")
         Else
             Me.moPasswordCallback = poCallback
-            If Me.LoginResult = API.LoginResult.Success Then
+            If Me.LoginResult = T4.LoginResult.Success Then
                 Dim lsMessage As String = Me.CheckPasswordComplexity(Me.Username, psNewPassword)
                 ' An empty string from the complexity check means the password passed.
                 If lsMessage = "" Then
@@ -357,13 +357,13 @@ Public Class User
                     loMessage.Password = psOldPassword
                     loMessage.NewPassword = psNewPassword
                     If Not Me.Host.SendMessage(loMessage) Then
-                        RaisePasswordChangeResponse(API.LoginResult.ConnectionNotAvailable, "Not connected")
+                        RaisePasswordChangeResponse(T4.LoginResult.ConnectionNotAvailable, "Not connected")
                     End If
                 Else
-                    RaisePasswordChangeResponse(API.LoginResult.FailedComplexity, "Password does not meet complexity requirements")
+                    RaisePasswordChangeResponse(T4.LoginResult.FailedComplexity, "Password does not meet complexity requirements")
                 End If
             Else
-                RaisePasswordChangeResponse(API.LoginResult.ConnectionNotAvailable, "User is not currently logged in")
+                RaisePasswordChangeResponse(T4.LoginResult.ConnectionNotAvailable, "User is not currently logged in")
             End If
         End If
     End Sub

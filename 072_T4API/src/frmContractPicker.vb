@@ -705,7 +705,7 @@ Partial Friend Class frmContractPicker
                     If oMarket.Contract.ContractType = ContractType.Options Then
 
                         ' add expiry, if not already added
-                        oExpiryKey = oMarket("{0:MMM yyyy}")
+                        oExpiryKey = oMarket.ExpiryDateDisplay("{0:MMM yyyy}")
                         oExpiryNode = FindNode(oStrategyNode.Nodes, oExpiryKey)
                         If oExpiryNode Is Nothing Then
 
@@ -773,7 +773,7 @@ Partial Friend Class frmContractPicker
                     oMarketNode.Tag = oMarket
                     oMarketNode.ForeColor = moMarketColor
 
-                    oExpiryKey = oMarket("{0:MMM yyyy}")
+                    oExpiryKey = oMarket.ExpiryDateDisplay("{0:MMM yyyy}")
                     ' Only a contract-node expansion creates expiry nodes. Each distinct
                     ' month-year text gets one node, reused for every market with that text.
                     If Not mblnExpandingIsExpiryNode Then
@@ -835,7 +835,7 @@ Partial Friend Class frmContractPicker
                         oMarketNode.Tag = oMarket
                         oMarketNode.ForeColor = moMarketColor
 
-                        oExpiryKey = oMarket("{0:MMM yyyy}")
+                        oExpiryKey = oMarket.ExpiryDateDisplay("{0:MMM yyyy}")
                         ' oExpiryNode is only set when an expiry node is being expanded. Otherwise
                         ' it stays Nothing and no market is added.
                         If mblnExpandingIsExpiryNode Then
@@ -856,7 +856,7 @@ Partial Friend Class frmContractPicker
                         oMarketNode.Tag = oMarket
                         oMarketNode.ForeColor = moMarketColor
 
-                        oExpiryKey = oMarket("{0:MMM yyyy}")
+                        oExpiryKey = oMarket.ExpiryDateDisplay("{0:MMM yyyy}")
                         If mblnExpandingIsExpiryNode Then
                             oExpiryNode = moExpandingNode
                         End If

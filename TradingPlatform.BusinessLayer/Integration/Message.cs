@@ -12,7 +12,7 @@ namespace TradingPlatform.BusinessLayer.Integration;
 [ProtoInclude(102, typeof(MessageTrade))]
 [ProtoInclude(103, typeof(MessageOpenOrder))]
 [ProtoInclude(104, typeof(MessageOpenPosition))]
-[ProtoInclude(105, typeof(MessageSymbol))]
+[ProtoInclude(105, typeof(MessageSymbolInfo))]
 [ProtoInclude(106, typeof(MessageAccount))]
 [ProtoInclude(107, typeof(MessageDealTicket))]
 [ProtoInclude(108, typeof(MessageRule))]

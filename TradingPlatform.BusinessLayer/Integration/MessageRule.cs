@@ -8,8 +8,14 @@ public partial class MessageRule : Message
 {
     [ProtoMember(1)]
     public string Name { get; set; }
+    /// <summary>The rule's value (a flag, a number or a text); it travels as text.</summary>
+    public object Value { get; set; }
     [ProtoMember(2)]
-    public string Value { get; set; }
+    private string ValueText
+    {
+        get => this.Value is IFormattable f ? f.ToString(null, System.Globalization.CultureInfo.InvariantCulture) : this.Value?.ToString();
+        set => this.Value = value;
+    }
     [ProtoMember(3)]
     public string AccountId { get; set; }
 }

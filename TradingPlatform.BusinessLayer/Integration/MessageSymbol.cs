@@ -4,18 +4,9 @@ namespace TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>An instrument the connection offers.</summary>
 [ProtoContract]
-public partial class MessageSymbol : Message
+public partial class MessageSymbol : MessageSymbolInfo
 {
-    [ProtoMember(1)]
-    public string Id { get; set; }
-    [ProtoMember(2)]
-    public string Name { get; set; }
-    [ProtoMember(3)]
-    public string Description { get; set; }
-    [ProtoMember(4)]
-    public SymbolType SymbolType { get; set; }
-    [ProtoMember(5)]
-    public string ExchangeId { get; set; }
+    // Id, Name, Description, SymbolType, ExchangeId and HistoryType are members of MessageSymbolInfo.
     [ProtoMember(6)]
     public string ProductAssetId { get; set; }
     [ProtoMember(7)]
@@ -30,14 +21,11 @@ public partial class MessageSymbol : Message
     public double LotStep { get; set; } = 1;
     [ProtoMember(12)]
     public double TickSize { get; set; } = 0.01;
-    [ProtoMember(13)]
-    public HistoryType HistoryType { get; set; }
 
     public MessageSymbol()
     { }
 
     public MessageSymbol(string id)
-    {
-        this.Id = id;
-    }
+        : base(id)
+    { }
 }

@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
@@ -1170,6 +1170,9 @@ namespace TradingPlatform.PresentationLayer.Exporting
     StringType,
     NumericType,
     DateTime,
+    Unknown = StringType,
+    Numeric = NumericType,
+    Date = DateTime,
   }
 
   public interface IExporter

@@ -181,7 +181,7 @@ namespace LocalBracketsPlacingStrategy.Processors
             {
                 // In WholeOrder mode, once the order quantity is filled, later trades are not
                 // tracked.
-                if (Context.CloseQuantityMode == LocalBracketsCloseQuantity.WholeOrder && FilledQuantity >= Context.InitialParameters.Quantity)
+                if (Context.CloseQuantityMode == LocalBracketsCloseQuantity.Initial && FilledQuantity >= Context.InitialParameters.Quantity)
                     return;
 
                 fills.Add(new FillInfo(trade.Price, trade.Quantity, trade.Side));
@@ -194,7 +194,7 @@ namespace LocalBracketsPlacingStrategy.Processors
                     // Average entry price over same-side fills. In WholeOrder mode it always
                     // applies; otherwise only until a position exists, after which
                     // CoreOnPositionAdded sets it from OpenPrice.
-                    if (CurrentPosition == null || Context.CloseQuantityMode == LocalBracketsCloseQuantity.WholeOrder)
+                    if (CurrentPosition == null || Context.CloseQuantityMode == LocalBracketsCloseQuantity.Initial)
                     {
                         BasisPrice = CoreMath.GetWeightedAverage(
                             fills

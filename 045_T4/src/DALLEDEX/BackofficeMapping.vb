@@ -1,6 +1,6 @@
 Imports System.Runtime.CompilerServices
 
-Namespace DALLEDEX
+Namespace T4
 Public Class BackofficeMapping
     Public ReadOnly BOCode As String
     Public ReadOnly IsEmpty As Boolean = True

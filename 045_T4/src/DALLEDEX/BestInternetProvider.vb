@@ -1,7 +1,7 @@
 Imports System.Net.NetworkInformation
 
 
-Namespace DALLEDEX
+Namespace T4
 Public Class BestInternetProvider
     Private Shared moInternetProviders As List(Of InternetProvider) = New List(Of InternetProvider)
 

@@ -3,7 +3,7 @@ Imports System.Diagnostics
 Imports System.Text
 Imports System.IO
 
-Namespace DALLEDEX
+Namespace T4
 ''' <summary>
 ''' Even though CSV files seem like a simple format, there's a surprising number of pitfalls.  This class is intended as a
 ''' means of easily building up CSV files.  It accounts for encoding numbers, handling special characters, etc.

@@ -2,7 +2,7 @@ Imports System
 Imports System.Net
 Imports System.Text
 
-Namespace DALLEDEX
+Namespace T4
 Partial Public Class CSVBuilder
 #Region " Declarations "
   ''' <summary>

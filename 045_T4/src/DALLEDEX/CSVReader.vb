@@ -2,7 +2,7 @@ Imports System
 Imports System.Collections.Generic
 Imports System.IO
 
-Namespace DALLEDEX
+Namespace T4
 Public Class CSVReader
   Private Const csDelim = ","
   Private Const csQuote = """"

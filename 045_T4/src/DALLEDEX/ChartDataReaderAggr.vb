@@ -1,6 +1,6 @@
-Imports DALLEDEX.ChartFormatAggr
+Imports T4.ChartFormatAggr
 
-Namespace DALLEDEX
+Namespace T4
 	''' <summary>
 	''' Reads length-prefixed blocks and passes each decoded record to a handler. Trade date, market
 	''' ID and market definition carry over from earlier blocks.

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 	''' <summary>
 	''' Decoding state for one market. MarketID is fixed at construction, and every other field is
 	''' public and writable by callers.

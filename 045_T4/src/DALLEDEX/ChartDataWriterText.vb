@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Globalization
 
-Namespace DALLEDEX
+Namespace T4
     ''' <summary>
     ''' Writes CSV records whose first column is a one-letter record type. Before the first record
     ''' of each type, a single "h=&lt;letter&gt;" line names that type's columns.

@@ -6,7 +6,7 @@ Imports System.IO.Compression
 Imports System.Globalization
 Imports System.IO
 Imports System.Text.RegularExpressions
-Namespace DALLEDEX
+Namespace T4
 
     ''' <summary>
     ''' Parses a chart data file name of the form

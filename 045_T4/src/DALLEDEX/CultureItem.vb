@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 Public Class CultureItem
 
   Friend Sub New(ByVal psName As String, ByVal pstrDisplayName As String)

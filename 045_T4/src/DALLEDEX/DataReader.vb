@@ -1,7 +1,7 @@
 Imports System.IO.Compression
-Imports DALLEDEX
+Imports T4
 
-Namespace DALLEDEX
+Namespace T4
     ''' <summary>
     ''' Binary variant of ChartDataReader. Every constructor only forwards to the base, so all
     ''' parsing state lives there.

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 Public Class DateRange
 #Region " Declarations "
   ''' <summary>

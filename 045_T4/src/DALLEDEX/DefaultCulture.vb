@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 Friend Class DefaultCulture
   Inherits ResourceCulture
 

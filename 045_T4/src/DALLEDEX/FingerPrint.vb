@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.Management
 Imports System.Security.Cryptography
 
-Namespace DALLEDEX
+Namespace T4
 
 ''' <summary>
 ''' Fingerprint Class

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 
 ''' <summary>Obtains the current system time with the highest possible resolution.</summary>
 Public NotInheritable Class HighResolutionDateTime

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.ComponentModel
 Imports Newtonsoft.Json
 
-Namespace DALLEDEX
+Namespace T4
 
 ''' <summary>
 ''' Utility class managing Serializing and Deserializing with JSon

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 ''' <summary>
 ''' Shared helpers that filter exchanges and contracts against configured lists, combine depth
 ''' subscription levels and build expiry and strategy text.

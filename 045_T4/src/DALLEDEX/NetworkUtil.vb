@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 Public Class NetworkUtil
     Public Shared ReadOnly MachineName As String
     Public Shared ReadOnly TempPath As String

@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json
 
-Namespace DALLEDEX
+Namespace T4
 ''' <summary>
 ''' Treats DateTime.MinValue as the empty date: JSON null or an empty string reads as MinValue, and
 ''' MinValue is written as null. Parsing follows the current culture.

@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-Namespace DALLEDEX
+Namespace T4
 Public Module OSUtil
     Public Function IsWindows() As Boolean
         Return RuntimeInformation.IsOSPlatform(OSPlatform.Windows)

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 Public Class Password
 
   ' Assess a password to see if it meets the complexity requirements.

@@ -1,6 +1,6 @@
 Imports System.Text
 
-Namespace DALLEDEX
+Namespace T4
 ''' <summary>
 ''' Formats CPU usage and the calling thread's processor times as one diagnostic line. It keeps each
 ''' thread's previous times so later calls can report the change since the last call.

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 Public Class PerformanceTimer
 
   Public Shared ReadOnly TicksPerSecond As Long

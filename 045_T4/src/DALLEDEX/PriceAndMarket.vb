@@ -1,6 +1,6 @@
-Imports DALLEDEX
+Imports T4
 
-Namespace DALLEDEX
+Namespace T4
 Public Class PriceAndMarket
     Public ReadOnly Price As Price?
     Public ReadOnly Market As Price.IMarketConversion
@@ -16,7 +16,7 @@ Public Class PriceAndMarket
     ''' </summary>
     Public Overrides Function ToString() As String
         If (Market IsNot Nothing) Then
-            Return DALLEDEX.Price.ToDisplay(Market, Price)
+            Return T4.Price.ToDisplay(Market, Price)
         ElseIf (Price.HasValue) Then
             Return Price.ToString()
         Else

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 Friend Class ResourceCulture
 
   Public ReadOnly CultureInfo As System.Globalization.CultureInfo

@@ -3,7 +3,7 @@ Imports System.Collections.Concurrent
 Imports System.Diagnostics
 
 
-Namespace DALLEDEX
+Namespace T4
 Public Enum APIServerType
   Unknown = 0
   Live = 1
@@ -13,6 +13,13 @@ Public Enum APIServerType
   T500 = 5
   T500Test = 6
   T500QA = 7
+    None = Unknown
+    Simulated = Simulator
+    Production = Live
+    primary = 20
+    failover1 = 21
+    failover2 = 22
+    rtd = 23
 End Enum
 
 Public Enum APISystem
@@ -24,6 +31,7 @@ Public Enum APISystem
   iOS = 5
   FIX42Decimal = 6
   HTTP = 7
+    Configurator = 8
 End Enum
 
 Public Enum APIPriceFormat

@@ -1,8 +1,8 @@
-Imports DALLEDEX
+Imports T4
 Imports System.Collections.Generic
 Imports System.Runtime.InteropServices
 
-Namespace DALLEDEX
+Namespace T4
 Public Class VPT
 #Region "Classes"
 

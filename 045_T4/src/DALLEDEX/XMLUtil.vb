@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Xml
 Imports System.Linq
 
-Namespace DALLEDEX
+Namespace T4
 
 Public Class XMLUtil
 

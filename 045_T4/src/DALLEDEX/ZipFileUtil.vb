@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.IO.Compression
 
-Namespace DALLEDEX
+Namespace T4
 Public Class ZipFileUtil
 
   Public Shared Function IsZipFile(ByVal psFilePath As String) As Boolean

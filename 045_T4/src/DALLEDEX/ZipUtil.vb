@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.IO.Compression
 
-Namespace DALLEDEX
+Namespace T4
 Public Class ZipUtil
 
   Public Shared Function UncompressBytes(ByVal pbSrc() As Byte, Optional piDestLen As Integer = 8000, Optional pbIgnoreDataErrors As Boolean = False) As Byte()

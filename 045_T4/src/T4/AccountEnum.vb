@@ -89,6 +89,10 @@ Namespace T4
         <ComponentModel.Description("Market On Close")> ' triggers on N session
         MarketOnClose
 
+        None = Undefined
+        Manual = Hold
+        AfterCurrent = 30
+        AfterPrevious = 31
     End Enum
 
     ''' <summary>
@@ -257,6 +261,7 @@ Namespace T4
         <ComponentModel.Description("CeresClient")>
         CeresClient
 
+        Speculator
     End Enum
 
     ''' <summary>
@@ -333,6 +338,8 @@ Namespace T4
         NoSubscription
         Buffered
         All
+        None = NoSubscription
+        Complete = All
     End Enum
 
     Public Enum AutomationUserBuffer

@@ -86,5 +86,7 @@ Namespace T4
         DataImportService
         <ServiceTypeAttribute(ServiceType.Standalone, "TRADINGVIEW")>
         TradingViewService
+        Unknown = None
+        HostUserType = 47
     End Enum
 End Namespace

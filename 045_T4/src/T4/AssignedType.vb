@@ -9,5 +9,6 @@ Namespace T4
         Explicit = 0
         AdminRiskAll
         CrossFirm
+        AT
     End Enum
 End Namespace

@@ -13,6 +13,7 @@ Namespace T4
         T500
         T500Demo
         AutoLiq 'future use - may delete
+        None = Unknown
     End Enum
 
     Public Enum AccountEnabled
@@ -20,6 +21,8 @@ Namespace T4
         Enabled = 1
         BackOfficeOnly = 2
         PitTradeOnly = 3
+        [False] = Disabled
+        [True] = Enabled
     End Enum
 
     Public Enum DeleteUserStatus

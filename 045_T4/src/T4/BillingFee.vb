@@ -12,6 +12,7 @@ Namespace T4
         ''' </summary>
         Lessee106FEmployee
         CBOEMember
+        None = Undefined
     End Enum
 
 End Namespace

@@ -20,7 +20,7 @@ Namespace T4
 
         Shared Sub New()
             'CODE PAGE
-            System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+            ' (.NET Framework has the code pages built in.) System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
 
         End Sub
 

@@ -8,6 +8,7 @@ Namespace T4
         ThreeLineBreak
         Renko
         PointAndFigure
+        Price
     End Enum
 
     ''' <summary>
@@ -22,6 +23,7 @@ Namespace T4
         Hour
         Day
         Week
+        Daily = Day
     End Enum
 
     ''' <summary>
@@ -36,6 +38,13 @@ Namespace T4
         Processinng
         Complete
         Failed
+        RequestPending = Pending
+        RequestInProcess = Processinng
+        Processing = Processinng
+        RequestComplete = Complete
+        RequestFailed = Failed
+        Initialized
+        Loading
     End Enum
 
     ''' <summary>
@@ -46,6 +55,9 @@ Namespace T4
         Failed
         ExceedsLimits
         NoPermission
+        Unspecified = -1
+        Complete = Success
+        TooMuchData = ExceedsLimits
     End Enum
 
     ''' <summary>
@@ -62,6 +74,8 @@ Namespace T4
         OptionHistory
         PortfolioAnalysis
         MarketHistory
+        Unspecified = Unknown
+        T4Dashboard = 18
     End Enum
 
     ''' <summary>
@@ -79,6 +93,14 @@ Namespace T4
         ''' These seperate out the generic section changes from the data point the change.
         ''' </summary>
         TickChange
+        None = -1
+        Trade = Tick
+        MarketData = Tick
+        Ticks = Tick
+        Bars = Minute
+        Quotes = 21
+        Levels = 22
+        ActiveMarket = 23
     End Enum
 
     Public Enum ChartDataFormat
@@ -89,6 +111,9 @@ Namespace T4
         ''' T4C, though deprecated, still holds 1. Removing it would make T4Bin 1 instead of 2.
         ''' </summary>
         T4Bin
+        Multi2BinaryStream = T4Bin
+        CDT4BinaryIndicatorData = T4Bin
+        Binary = T4Bin
     End Enum
 
     ''' <summary>
@@ -99,6 +124,7 @@ Namespace T4
     Public Enum ChartDataResponseFlags
         Empty
         NoCache
+        None = Empty
     End Enum
 
     ''' <summary>
@@ -126,6 +152,7 @@ Namespace T4
         MarketSwitch
         MarketDefinition
         SOF
+        ModeChange = MarketMode
     End Enum
 
     ''' <summary>

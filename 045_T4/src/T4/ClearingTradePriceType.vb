@@ -11,6 +11,9 @@ Namespace T4
         ''' </summary>
         <ComponentModel.Description("Alternate Clearing Price")>
         AlternateClearingPrice
+        NA = -1
+        None = NA
+        NoClearingTradePriceType = NA
     End Enum
 
 End Namespace

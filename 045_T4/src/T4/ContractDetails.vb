@@ -24,6 +24,7 @@ Namespace T4
         End Function
     End Class
 
+#If False Then ' duplicate: one copy of this type is built
     ''' <summary>
     ''' Strike Details used by both the service and client layers.
     ''' </summary>
@@ -162,4 +163,5 @@ Namespace T4
         <DefaultValue(0)>
         Public Property DaysToExpiryCalcType As DaysToExpiryCalculationType = DaysToExpiryCalculationType.Calendar
     End Class
+#End If
 End Namespace

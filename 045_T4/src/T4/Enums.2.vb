@@ -51,6 +51,7 @@ Public Enum OrderChange
     AddPitTradeSuccess
     AddPitTradeFailed
     AddPitTradeRejected
+    OrderFailed = Failed
 End Enum '// @DB: using a GROUP with the audit class
 
 ''' <summary>
@@ -69,6 +70,11 @@ Public Enum OrderLink
     AutoOCOp  '// @DB: AutoOCO+ (only on the BO side)
     AutoOCOm  '// @DB: AutoOCO- (only on the BO side)
     AutoOCOmp '// @DB: AutoOCO+- (only on the BO side)
+    OSO
+    SOO
+    Separate
+    Strategy
+    StrategyForwardTrade
 End Enum '// @DB: using a GROUP with the audit class
 
 Public Enum OrderSendResult
@@ -129,6 +135,8 @@ Public Enum OrderSource
     T4iOSChart = 55
     Keyboard = 56
     HTTPAPI = 57
+    NotSet = Unknown
+    Undefined = Unknown
 End Enum
 
 ''' <summary>
@@ -161,6 +169,8 @@ Public Enum OrderSourceMethod '  // @DB: All columns in the OrderSourceMethodBoa
     Pit 'Permitted in tables OrderBookHistoryPit/Backup & QuoteBoardHistoryPit/Backup ONLY
     RegisteredMarket
     ExPit 'External Pit, Permitted in tables OrderBookHistoryPit/Backup & QuoteBoardHistoryPit/Backup ONLY
+    None = Unknown
+    NotSet = Unknown
 End Enum
 
 Public Enum OrderStatus
@@ -170,6 +180,13 @@ Public Enum OrderStatus
     Rejected
     Held
     NoChange
+    CancelPending
+    Cancelled
+    Pending
+    Open = Working
+    Closed = Finished
+    FullyFilled = Finished
+    Inactive = Held
 End Enum
 
 Public Enum OrderTemplateType
@@ -250,6 +267,10 @@ Public Enum Origin
 	Principal = 11
 	<ComponentModel.Description("Market Maker")>
 	MarketMaker = 12
+    FromCustomer = Customer
+    FromFirm = 13
+    FromAssociated = 14
+    FromSponsored = 15
 End Enum
 
 Public Enum OwnerTypeType
@@ -314,6 +335,9 @@ Public Enum PerformanceCtrType
 	Count 'Das Zaehlen von events
 	Rate 'Die Zeitdauer der ausfuehrung in Milisekunden
 	RateMinute
+    Gauge
+    ActivityRate = Rate
+    RateOfCount = RateMinute
 End Enum
 
 Public Enum PeriodCode
@@ -618,6 +642,17 @@ Public Enum PriceType
     Import = 17
     <ComponentModel.Description("Options Settlement")>
     OptionsSettlement = 18
+    AtMarket = Market
+    OnMarket = Market
+    AtStop = StopMarket
+    OnStop = StopMarket
+    FromPit = Pit
+    FromBackOffice = BackOfficePosition
+    IfTouched = MarketIfTouched
+    FromBooks = 19
+    HitOnStop = 20
+    OffEnd = 21
+    TrailMarket = 22
 End Enum
 
 Public Enum PrimaryUserType
@@ -666,11 +701,18 @@ Public Enum RDDataType
     VarBinary = 10
     PercentOrNumber = 11
     Price = 12
+    Int64 = BigInt
+    Int32 = Int
+    [Double] = Float
+    [Single] = Real
+    [String] = NVarChar
+    Guid = UniqueIdentifier
 End Enum
 
 Public Enum RDExecuteType
     ExecOnly = 0
     Query = 1
+    ReturnDataSets = Query
 End Enum
 
 Public Enum ReportTemplateType
@@ -715,7 +757,10 @@ Public Enum ResourceStringFormatType
     Colon
     Parentheses
     PreserveAmpersand
-End Enum
+    Prompt = Colon
+    Sentence = 14
+    Notification = 15
+    End Enum
 
 Public Enum ResponsePending
     None
@@ -724,6 +769,10 @@ Public Enum ResponsePending
     Pull
     Status
     NoChange
+    Create = Submission
+    Modify = Revision
+    Cancel = Pull
+    Unchanged = NoChange
 End Enum
 
 Public Enum RevisionType
@@ -874,6 +923,16 @@ End Enum
     ''' </summary>
     All = 1974
 
+    BestBidOffer = BestRealBidOffer
+    TotalTradeVolume = TotalTradedVolume
+    BestBidOfferPricesOnly = 2048
+    BestBidOfferTime = 4096
+    LastTradePricesOnly = 8192
+    LastTradeSummary = 16384
+    LastTradeSummaryTime = 32768
+    MarketModeFlags = 65536
+    SettlementPricesOnly = 131072
+    SettlementTime = 262144
 End Enum
 
 Public Enum SnapshotResult
@@ -881,6 +940,7 @@ Public Enum SnapshotResult
     Failed
     NoPermission
     NoQuoteServer
+    OK = Success
 End Enum
 
 Public Enum SpecialButtonType

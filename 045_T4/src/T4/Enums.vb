@@ -78,6 +78,7 @@ Namespace T4
 
     End Enum
 
+#If False Then ' duplicate: one copy of this type is built
     ''' <summary>
     ''' Specifies account type
     ''' </summary>
@@ -119,6 +120,7 @@ Namespace T4
         FirmChild
 
     End Enum
+#End If
 
     ''' <summary>
     ''' Defines how to apply activity based commissions.
@@ -756,6 +758,7 @@ Namespace T4
 
     End Enum
 
+#If False Then ' duplicate: one copy of this type is built
     ''' <summary>
     ''' Is the calculated rate a bid rate or an offer rate
     ''' </summary>
@@ -777,6 +780,7 @@ Namespace T4
         Offer = 2
 
     End Enum
+#End If
 
     ''' <summary>
     ''' Specifies book status
@@ -3470,6 +3474,10 @@ Namespace T4
         <Description("None")>
         None = 2
 
+        NotImplied = ExchangeMatched
+        MidMarket = 3
+        Implied = 4
+        ImpliedTrade = 5
     End Enum
 
     ''' <summary>
@@ -3746,6 +3754,7 @@ Namespace T4
         ''' </summary>
         Rename
 
+        RequestScrubbedBytes = Rename
     End Enum
 
     ''' <summary>
@@ -3759,6 +3768,7 @@ Namespace T4
 
         CreateReal
 
+        Normal = Login
     End Enum
 
     ''' <summary>
@@ -3902,6 +3912,25 @@ Namespace T4
         ''' </summary>
         UserExists
 
+        ClientRequest
+        NotLoggedIn = Logout
+        UserLoggedOff = Logout
+        Disconnected = UnexpectedDisconnect
+        CantConnect = UnexpectedDisconnect
+        ServerRejectedConnection = Unauthorized
+        WrongVersion = IncorrectVersion
+        LicenseRequired = ApplicationNotValid
+        UserPasswordExpired = PasswordExpired
+        ChangePasswordFailed = PasswordChangeFailed
+        ChangePasswordReUsesPassword = PasswordAlreadyUsed
+        UserAccountIsLocked = LockedOut
+        MarketDataConfigIncomplete = MarketDataNotSetup
+        UserMustEnableTwoFactorAuthentication = TwoFactorAuthenticationNotSetup
+        TwoFactorRequired = TwoFactorAuthenticationRequired
+        FailedCheckPasswordComplexity = PasswordChangeFailed
+        UserMustAcceptLegalAgreement = 49
+        ConnectionNotAvailable = 60
+        FailedComplexity = PasswordChangeFailed
     End Enum
 
     ''' <summary>
@@ -4088,6 +4117,8 @@ Namespace T4
         ''' </summary>
         Delayed = 8
 
+        EnergyTradeServer = 16
+        QUAREVIA = 32
     End Enum
 
     ''' <summary>
@@ -4260,6 +4291,10 @@ Namespace T4
         <Obsolete("TrialExpired is no longer used, Simulation Market data switches to Delayed data instead", False)>
         TrialExpired
 
+        IndicativeOpen
+        None = Undefined
+        Unknown = Undefined
+        [Call] = 26
     End Enum
 
     ''' <summary>
@@ -4279,6 +4314,7 @@ Namespace T4
     Public Enum MasterType
         Master
         Child
+        NotSet = -1
     End Enum
 
     ''' <summary>

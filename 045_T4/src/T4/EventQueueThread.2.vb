@@ -118,7 +118,7 @@ Public Class EventQueueThread(Of T)
     '### OnThread
     Private Sub OnThread()
         '### loop forever, until queue is disposed
-        Dim liLastCount As Integer = 0
+        Dim liLastCount As Integer = 1 ' 1, so the first pass runs even when JoinAndDispose comes before the thread starts
         ' After quit the loop continues while the last pass delivered messages. The first empty
         ' pass ends it, so a join drains everything queued before it.
         While Not mbQuit OrElse liLastCount > 0

@@ -110,7 +110,7 @@ Public Class EventQueueThread
     '### OnThread
     Private Sub OnThread()
         '### loop forever, until queue is disposed
-        Dim liLastCount As Integer = 0
+        Dim liLastCount As Integer = 1 ' 1, so the first pass runs even when JoinAndDispose comes before the thread starts
         ' After quit the loop runs again while the last pass delivered something. One pass with an
         ' empty batch ends it, which drains messages queued before the join.
         While Not mbQuit OrElse liLastCount > 0

@@ -190,6 +190,13 @@ Namespace T4
         SACBOTSoybeanSpread = 82
         <Description("Balanced Strip Butterfly")>
         BalancedStripButterfly = 83
+        ButterflySpread = Butterfly
+        IronButterflySpread = IronButterfly
+        All = Any
+        Unknown = Any
+        Outright = None
+        Outrights = None
+        Normal = None
     End Enum
 
     ''' <summary>
@@ -285,6 +292,9 @@ Namespace T4
         [True] = -1
         [False] = 0
         NotSpecified = 1
+        Unknown = NotSpecified
+        Unspecified = NotSpecified
+        yes = [True]
     End Enum
 
     ''' <summary>
@@ -299,6 +309,12 @@ Namespace T4
         CompleteVolume
         MarketOnOpen
         MarketOnClose
+        Day = Normal
+        GoodTilCancelled = GoodTillCancelled
+        ImmediateOrCancel = ImmediateAndCancel
+        FillOrKill = CompleteVolume
+        AtTheOpening = MarketOnOpen
+        AtTheClose = MarketOnClose
     End Enum
 
     ''' <summary>
@@ -532,6 +548,7 @@ Namespace T4
     Public Enum TwoFactorAuthTokenDeliveryMethod
         SMS
         Email
+        SendByEmail = Email
     End Enum
 
     ''' <summary>
@@ -542,6 +559,7 @@ Namespace T4
         ThirtyDays
         SessionOnly
         Banned
+        None = -1
     End Enum
 
     ''' <summary>
@@ -556,6 +574,7 @@ Namespace T4
     Public Enum TwoFactorRequest
         AccountVerificationRequest = 0
         TwoFactorAuthenticationRequest = 1
+        TwoFARequestCheck = 2
     End Enum
 
     ''' <summary>
@@ -568,6 +587,11 @@ Namespace T4
         InvalidToken = 1
         TokenExpired = 2
         ResendRequest
+        NoOp = WarnNotConfigured
+        Initial = InitialRequest
+        Login = InitialRequest
+        RetryInvalid = InvalidToken
+        RetryExpired = TokenExpired
     End Enum
 
     Public Enum UDSStatus
@@ -586,6 +610,7 @@ Namespace T4
         WhenUnavailable = 0
         <Description("Always Use Reference Market")>
         Always = 1
+        MidSettlement
     End Enum
 
     Public Enum VolatilityHistogramType

@@ -28,6 +28,16 @@ Namespace T4
         MarketStreaming
         ChartStreaming
         NewsStreaming
+        Self
+        Main = ExecuteAndQuote
+        MainQuote = ExecuteAndQuote
+        Quote = QuoteOnly
+        ChartServer = ChartData
+        Full = All
+        MainLogical = 33
+        ReducedMessages = 34
+        API_ORDER = 35
+        API_READONLY = 36
     End Enum
 
     ''' <summary>
@@ -56,6 +66,9 @@ Namespace T4
         SubVendor
         ATSDisplay
         FinancialProfessional
+        Undefined = -1
+        NotSet = Undefined
+        Block = 18
     End Enum
 
     ''' <summary>
@@ -84,6 +97,7 @@ Namespace T4
         AwaitingTrigger
         AwaitingReset
         Stopped
+        Reset
     End Enum
 
 
@@ -98,6 +112,7 @@ Namespace T4
         Paused
         Finished
         AlertTriggered
+        EditingDraft
     End Enum
 
     Public Enum AutomationTaskType

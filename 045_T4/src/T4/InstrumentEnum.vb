@@ -13,6 +13,7 @@ Namespace T4
         Volume
         Expiration
         Undefined
+        NoRollover
     End Enum
 
     ''' <summary>
@@ -31,5 +32,9 @@ Namespace T4
         SomeOK
         AllOK
         Web ' for HTML LOGIN
+        Open = AllOK
+        PartialOpen = SomeOK
+        Closed = AllDown
+        Closing = 5
     End Enum
 End Namespace

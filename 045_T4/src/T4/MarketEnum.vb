@@ -8,6 +8,13 @@ Namespace T4
         BestOnly
         Normal = 10
         All = 255
+        AllLevels = All
+        Auto = -1
+        _2 = 2
+        One = BestOnly
+        OneLevel = BestOnly
+        Ten = Normal
+        TenLevel = Normal
     End Enum
 
     ''' <summary>Possible Bid or Offer </summary>
@@ -19,6 +26,8 @@ Namespace T4
         Undefined
         Bid = 1
         Offer = -1
+        None = Undefined
+        Ask = Offer
     End Enum
 
     ''' <summary>
@@ -60,6 +69,7 @@ Namespace T4
         InterestRate
         FXCurrency
         SSF
+        None = Unknown
     End Enum
 
     ''' <summary>
@@ -104,6 +114,25 @@ Namespace T4
         UDS       '//// Added 8111
         FXSpot    '//// FX Spot
 
+        Spot = FXSpot
+        Strategy
+        ComFuture
+        StrikeCall
+        StrikePut
+        StrikePutCall
+        Strategy_Futures
+        All = Any
+        Options = [Option]
+        CallOption = OptionCall
+        PutOption = OptionPut
+        Spread = UDS
+        DFT = 33
+        DailyBet = 34
+        Spreadbet = 35
+        [Call] = OptionCall
+        Put = OptionPut
+        CallFuture = 36
+        CFDOption = 37
     End Enum
 
     Public Enum EuronextMarketDataType
@@ -121,6 +150,7 @@ Namespace T4
         ContractID
         <System.ComponentModel.Description("Clearing Code")>
         ClearingCode
+        FN1
     End Enum
 
     ''' <summary>
@@ -133,6 +163,7 @@ Namespace T4
         MonthCodeAnd1DigitYear
         <System.ComponentModel.Description("Month code and 2 digit year")>
         MonthCodeAnd2DigitYear
+        Auto
     End Enum
 
     ''' <summary>

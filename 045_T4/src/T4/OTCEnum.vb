@@ -22,6 +22,15 @@ Namespace T4
         FastTrade
         <ComponentModel.Description("")>
         TradeOnly
+        None = NoSubscription
+        _5s = SmartTrade
+        Off = NoSubscription
+        Full = All
+        SETSLevel2 = 24
+        SETSLevel3 = 25
+        ShenzhenLevel2 = 26
+        Trades = TradeOnly
+        NoDepth = TradeOnly
     End Enum
     ''' <summary>
     ''' Obsolete with the error flag set to True, so any reference to this type stops the build.

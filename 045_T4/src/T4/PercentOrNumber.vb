@@ -76,7 +76,7 @@ Namespace T4
         ''' <param name="psText">%1234.1234 = Percentage</param>
         ''' <remarks></remarks>
         Public Sub New(psText As String)
-            Me = New PercentOrNumber()
+            ' Me = New PercentOrNumber() (VB cannot assign Me; the fields start at their defaults)
             msText = psText
         End Sub
 
@@ -145,7 +145,7 @@ Namespace T4
         End Operator
 
         Public Sub New(info As SerializationInfo, context As StreamingContext)
-            Me = New PercentOrNumber()
+            ' Me = New PercentOrNumber() (VB cannot assign Me; the fields start at their defaults)
             For Each lEntry As SerializationEntry In info
                 Select Case lEntry.Name
                     Case "p"

@@ -1777,12 +1777,12 @@ Namespace T4
             If poFuturesMarket Is Nothing Then
                 ' Without a futures market, only the multiplier applies, and a missing strike
                 ' counts as zero.
-                Return New Price(poMarketStrike.StrikePrice.GetValueOrDefault() * poContractStrike.StrikeMultiplier)
+                Return New Price(poMarketStrike.StrikePrice.GetValueOrDefault() * poContractStrike.PriceStrikeMultiplier)
             Else
                 ' Conversion methods not listed below fall through and return a zero Price.
-                Select Case poContractStrike.StrikeConversionMethod
+                Select Case poContractStrike.PriceStrikeConversionMethod
                     Case StrikeConversionMethod.NoConversion
-                        Return New Price(poMarketStrike.StrikePrice.GetValueOrDefault() * poContractStrike.StrikeMultiplier)
+                        Return New Price(poMarketStrike.StrikePrice.GetValueOrDefault() * poContractStrike.PriceStrikeMultiplier)
                     Case StrikeConversionMethod.FromShortDecimalEighths
                         'We do not have the same levels of accuracy in the IR futures contracts as other decimalled products. Therefore we need to round ups 
                         'rather than going for the 1/8 of a 32nd tick which other nimalled products do work to
@@ -1802,7 +1802,7 @@ Namespace T4
                     Case StrikeConversionMethod.FromDisplay
                         ' The text of the scaled strike is read in the shared display mode, and
                         ' unparsable text gives zero.
-                        Return Price.FromDisplay(poFuturesMarket, CStr(poMarketStrike.StrikePrice.GetValueOrDefault() * poContractStrike.StrikeMultiplier)).GetValueOrDefault()
+                        Return Price.FromDisplay(poFuturesMarket, CStr(poMarketStrike.StrikePrice.GetValueOrDefault() * poContractStrike.PriceStrikeMultiplier)).GetValueOrDefault()
                 End Select
             End If
         End Function

@@ -7,6 +7,8 @@ Namespace T4
         [False]
         [True]
         Purged
+        Current = [False]
+        Deleted = [True]
     End Enum
 
     ''' <summary>

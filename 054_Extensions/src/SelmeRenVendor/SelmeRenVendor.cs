@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net.NetworkInformation;
 using System.Threading;
+using Extensions;
 using Text;
 using SelmeRen.API;
 using SelmeRen.API.Models;
@@ -113,7 +114,7 @@ namespace SelmeRenVendor {
                         StringTable.낿(),
                         StringTable.낿(),
                         StringTable.남(),
-                        linkList: new List<ConnectionInfoLink> {
+                        links: new List<ConnectionInfoLink> {
                             new ConnectionInfoLink { Text = StringTable.낺(), URL = StringTable.낚() }
                         }
                     )
@@ -123,9 +124,9 @@ namespace SelmeRenVendor {
                         new SettingItemGroup(
                             StringTable.넌(),
                             new List<SettingItem> {
-                                new SettingItemString(LOGIN_PARAMETER_USER, StringTable.냯(), 0) { Text = loc._(StringTable.냸(), null, StringTable.낸()) },
-                                new SettingItemPassword(LOGIN_PARAMETER_PASSWORD, new PasswordHolder(StringTable.냯(), true, StringTable.냯()), 0) { Text = loc._(StringTable.낦(), null, StringTable.낸()) },
-                                new SettingItemPassword(StringTable.냶(), new PasswordHolder(StringTable.냯(), true, StringTable.냯()), 0) { Text = loc._(StringTable.낽(), null, StringTable.낸()) }
+                                new SettingItemString(LOGIN_PARAMETER_USER, StringTable.냯(), 0) { Text = loc._(StringTable.냸(), (string)null, StringTable.낸()) },
+                                new SettingItemPassword(LOGIN_PARAMETER_PASSWORD, new PasswordHolder(StringTable.냯(), true, StringTable.냯()), 0) { Text = loc._(StringTable.낦(), (string)null, StringTable.낸()) },
+                                new SettingItemPassword(StringTable.냶(), new PasswordHolder(StringTable.냯(), true, StringTable.냯()), 0) { Text = loc._(StringTable.낽(), (string)null, StringTable.낸()) }
                             },
                             0
                         )
@@ -469,17 +470,17 @@ namespace SelmeRenVendor {
 
         private Quote CreateQuote(SelmeRenQuote quote) {
             var symbolId = quote.Symbol;
-            var bid = 냂.냂낡.낿(quote.BidPrice);
-            var bidSize = 냂.냂낡.낿(quote.BidSize);
-            var ask = 냂.냂낡.낿(quote.AskPrice);
-            var askSize = 냂.냂낡.낿(quote.AskSize);
-            var time = 냂.냂낢.낿(quote.Timestamp);
+            var bid = NullableDoubleExtensions.ToDoubleOrNaN(quote.BidPrice);
+            var bidSize = NullableDoubleExtensions.ToDoubleOrNaN(quote.BidSize);
+            var ask = NullableDoubleExtensions.ToDoubleOrNaN(quote.AskPrice);
+            var askSize = NullableDoubleExtensions.ToDoubleOrNaN(quote.AskSize);
+            var time = NullableLongExtensions.ToDateTimeOrNow(quote.Timestamp);
             return new Quote(symbolId, bid, bidSize, ask, askSize, time);
         }
         private Last CreateLast(SelmeRenTrade trade) {
             var symbolId = trade.Symbol;
-            var price = 냂.냂낡.낿(trade.Price);
-            var time = 냂.냂낢.낿(trade.Timestamp);
+            var price = NullableDoubleExtensions.ToDoubleOrNaN(trade.Price);
+            var time = NullableLongExtensions.ToDateTimeOrNow(trade.Timestamp);
 
             if (!lastTradeTicks.TryGetValue(symbolId, out var lastTicks)) {
                 lastTicks = 0;
@@ -512,14 +513,14 @@ namespace SelmeRenVendor {
         }
 
         private DayBar CreateDayBar(SelmeRenPriceData priceData) {
-            return new DayBar(priceData.Symbol, 냂.냂낢.낿(priceData.Timestamp)) {
-                Open = 냂.냂낡.낿(priceData.Open),
-                High = 냂.냂낡.낿(priceData.High),
-                Low = 냂.냂낡.낿(priceData.Low),
-                PreviousClose = 냂.냂낡.낿(priceData.PreviousClose),
-                ChangePercentage = 냂.냂낲.낿(priceData.PercentageChange),
-                Change = 냂.냂낡.낿(priceData.Change),
-                Volume = 냂.냂낡.낿(priceData.AccumulatedVolume),
+            return new DayBar(priceData.Symbol, NullableLongExtensions.ToDateTimeOrNow(priceData.Timestamp)) {
+                Open = NullableDoubleExtensions.ToDoubleOrNaN(priceData.Open),
+                High = NullableDoubleExtensions.ToDoubleOrNaN(priceData.High),
+                Low = NullableDoubleExtensions.ToDoubleOrNaN(priceData.Low),
+                PreviousClose = NullableDoubleExtensions.ToDoubleOrNaN(priceData.PreviousClose),
+                ChangePercentage = NullableFloatExtensions.ToDoubleOrNaN(priceData.PercentageChange),
+                Change = NullableDoubleExtensions.ToDoubleOrNaN(priceData.Change),
+                Volume = NullableDoubleExtensions.ToDoubleOrNaN(priceData.AccumulatedVolume),
                 Trades = priceData.TradeCount ?? 0
             };
         }
@@ -530,12 +531,12 @@ namespace SelmeRenVendor {
         /// </summary>
         private DayBar CreateDayBar(SelmeRenGreeks greeks) {
             return new DayBar(greeks.Symbol, Core.Instance.TimeUtils.DateTimeUtcNow) {
-                IV = 냂.냂낡.낿(greeks.ImpliedVolatility),
-                Delta = 냂.냂낡.낿(greeks.Delta),
-                Vega = 냂.냂낡.낿(greeks.Vega),
-                Gamma = 냂.냂낡.낿(greeks.Gamma),
-                Theta = 냂.냂낡.낿(greeks.Theta),
-                Rho = 냂.냂낡.낿(greeks.Rho)
+                IV = NullableDoubleExtensions.ToDoubleOrNaN(greeks.ImpliedVolatility),
+                Delta = NullableDoubleExtensions.ToDoubleOrNaN(greeks.Delta),
+                Vega = NullableDoubleExtensions.ToDoubleOrNaN(greeks.Vega),
+                Gamma = NullableDoubleExtensions.ToDoubleOrNaN(greeks.Gamma),
+                Theta = NullableDoubleExtensions.ToDoubleOrNaN(greeks.Theta),
+                Rho = NullableDoubleExtensions.ToDoubleOrNaN(greeks.Rho)
             };
         }
 
@@ -543,10 +544,10 @@ namespace SelmeRenVendor {
             var priceType = order.OrderSide == SelmeRenSide.Bid ? QuotePriceType.Bid : QuotePriceType.Ask;
             var symbolId = order.Symbol;
             var orderReference = order.OrderReference;
-            var price = 냂.냂낡.낿(order.Price);
-            var size = 냂.냂낕.낿(order.Size);
+            var price = NullableDoubleExtensions.ToDoubleOrNaN(order.Price);
+            var size = NullableIntExtensions.ToDoubleOrNaN(order.Size);
 
-            var time = 냂.냂낢.낿(order.Timestamp);
+            var time = NullableLongExtensions.ToDateTimeOrNow(order.Timestamp);
 
             var closed = false;
             if (symbolsCache.TryGetValue(symbolId, out var symbol)) {

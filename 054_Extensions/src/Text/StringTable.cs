@@ -4,7 +4,7 @@ using System.Runtime.InteropServices;
 using System.Text;
 
 [StructLayout(LayoutKind.Auto, CharSet = CharSet.Auto)]
-internal class StringTable
+internal partial class StringTable
 {
     /// <summary>
     /// Bytes are stored encoded and decoded in place by the static constructor. Entries lie back to

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
     ''' <summary>
     ''' Binary chart data reader; every constructor passes its arguments straight to
     ''' ChartDataReader.

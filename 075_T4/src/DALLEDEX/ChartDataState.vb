@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 
     ''' <summary>
     ''' Stores the current state whilst reading from a chart data file.

@@ -1,4 +1,4 @@
-Namespace DALLEDEX
+Namespace T4
 
     ''' <summary>
     ''' Writes an aggregated chart file as records. Each record is a 7-bit byte length followed by a

@@ -2,13 +2,13 @@ Imports T4.Messages
 Imports System.IO
 Imports System.Xml
 
-Namespace Global.DALLEDEX.Messages
+Namespace Global.T4.Messages
   ''' <summary>
   ''' Spin request with a single Sequence field. InitMessageData is empty, so a new instance starts
   ''' with Sequence at 0.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&H81, DALLEDEX.Messages.MessageType.CFEPITCHSpinRequest)>
+  <CFEPITCH.PITCHMessageType(&H81, T4.Messages.MessageType.CFEPITCHSpinRequest)>
   Public Class MsgCFEPITCHSpinRequest
     Inherits MsgCFEPITCH
 
@@ -53,7 +53,7 @@ Namespace Global.DALLEDEX.Messages
   ''' Spin response with Sequence, OrderCount and a one-wide Status, in that order on the wire.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&H82, DALLEDEX.Messages.MessageType.CFEPITCHSpinResponse)>
+  <CFEPITCH.PITCHMessageType(&H82, T4.Messages.MessageType.CFEPITCHSpinResponse)>
   Public Class MsgCFEPITCHSpinResponse
     Inherits MsgCFEPITCH
 
@@ -107,7 +107,7 @@ Namespace Global.DALLEDEX.Messages
   ''' Two UInt32 fields, with Time first and EpochTime second on the wire.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&H20, DALLEDEX.Messages.MessageType.CFEPITCHTime)>
+  <CFEPITCH.PITCHMessageType(&H20, T4.Messages.MessageType.CFEPITCHTime)>
   Public Class MsgCFEPITCHTime
     Inherits MsgCFEPITCH
     Public Time As UInteger
@@ -152,7 +152,7 @@ Namespace Global.DALLEDEX.Messages
   ''' TradeDate. Being unsigned, each holds 0 to 4,294,967,295.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&HB1, DALLEDEX.Messages.MessageType.CFEPITCHTimeReference)>
+  <CFEPITCH.PITCHMessageType(&HB1, T4.Messages.MessageType.CFEPITCHTimeReference)>
   Public Class MsgCFEPITCHTimeReference
     Inherits MsgCFEPITCH
 
@@ -206,7 +206,7 @@ Namespace Global.DALLEDEX.Messages
   ''' TradeLong and TradeShort.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&H2C, DALLEDEX.Messages.MessageType.CFEPITCHTradeBreak)>
+  <CFEPITCH.PITCHMessageType(&H2C, T4.Messages.MessageType.CFEPITCHTradeBreak)>
   Public Class MsgCFEPITCHTradeBreak
     Inherits MsgCFEPITCH
 
@@ -252,7 +252,7 @@ Namespace Global.DALLEDEX.Messages
   ''' TradeShort; only those two widths differ.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&H2A, DALLEDEX.Messages.MessageType.CFEPITCHTradeLong)>
+  <CFEPITCH.PITCHMessageType(&H2A, T4.Messages.MessageType.CFEPITCHTradeLong)>
   Public Class MsgCFEPITCHTradeLong
     Inherits MsgCFEPITCH
 
@@ -324,7 +324,7 @@ Namespace Global.DALLEDEX.Messages
   ''' under VB's default checked conversion.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&H2B, DALLEDEX.Messages.MessageType.CFEPITCHTradeShort)>
+  <CFEPITCH.PITCHMessageType(&H2B, T4.Messages.MessageType.CFEPITCHTradeShort)>
   Public Class MsgCFEPITCHTradeShort
     Inherits MsgCFEPITCH
 
@@ -396,7 +396,7 @@ Namespace Global.DALLEDEX.Messages
   ''' total.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&H31, DALLEDEX.Messages.MessageType.CFEPITCHTradingStatus)>
+  <CFEPITCH.PITCHMessageType(&H31, T4.Messages.MessageType.CFEPITCHTradingStatus)>
   Public Class MsgCFEPITCHTradingStatus
     Inherits MsgCFEPITCH
 
@@ -458,7 +458,7 @@ Namespace Global.DALLEDEX.Messages
   ''' UnitClear; only the type code differs.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&HBC, DALLEDEX.Messages.MessageType.CFEPITCHTransactionBegin)>
+  <CFEPITCH.PITCHMessageType(&HBC, T4.Messages.MessageType.CFEPITCHTransactionBegin)>
   Public Class MsgCFEPITCHTransactionBegin
     Inherits MsgCFEPITCH
 
@@ -499,7 +499,7 @@ Namespace Global.DALLEDEX.Messages
   ''' Same single-field layout as TransactionBegin.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(&HBD, DALLEDEX.Messages.MessageType.CFEPITCHTransactionEnd)>
+  <CFEPITCH.PITCHMessageType(&HBD, T4.Messages.MessageType.CFEPITCHTransactionEnd)>
   Public Class MsgCFEPITCHTransactionEnd
     Inherits MsgCFEPITCH
 
@@ -541,7 +541,7 @@ Namespace Global.DALLEDEX.Messages
   ''' classes use.
   ''' </summary>
   <CLSCompliant(False)>
-  <CFEPITCH.PITCHMessageType(151, DALLEDEX.Messages.MessageType.CFEPITCHUnitClear)>
+  <CFEPITCH.PITCHMessageType(151, T4.Messages.MessageType.CFEPITCHUnitClear)>
   Public Class MsgCFEPITCHUnitClear
     Inherits MsgCFEPITCH
 

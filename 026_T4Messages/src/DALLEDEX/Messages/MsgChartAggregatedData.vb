@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Xml
 
-Namespace Global.DALLEDEX.Messages
+Namespace Global.T4.Messages
   ''' <summary>
   ''' Chart reply made of RequestID, Status, StatusMessage and Flags, then three dates,
   ''' ActiveMarket, and a byte block prefixed with its length.

@@ -2,7 +2,7 @@ Imports T4.Messages
 Imports System.IO
 Imports System.Text
 
-Namespace Global.DALLEDEX.Messages
+Namespace Global.T4.Messages
 ''' <summary>
 ''' Full per-order depth picture for one market. The field order in BuildMessageBytes and
 ''' ParseMessageBytes must match exactly. Newer fields sit at the end and are read only when the

@@ -2,7 +2,7 @@ Imports T4.Messages
 Imports System.IO
 Imports System.Text
 
-Namespace Global.DALLEDEX.Messages
+Namespace Global.T4.Messages
 ''' <summary>
 ''' Per-order depth subscription for one market. All fields are version 1, so the byte layout is
 ''' fixed in the order written.

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Text
 
 
-Namespace Global.DALLEDEX.Messages
+Namespace Global.T4.Messages
 ''' <summary>
 ''' Incremental per-order depth changes for one market. Sequence is written after the updates, so
 ''' version 1 readers, which stop there, still parse.

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Collections.Generic
 
-Namespace Global.DALLEDEX.Messages
+Namespace Global.T4.Messages
 ''' <summary>
 ''' Request to create a market, with optional strategy legs. Unlike the depth messages, most fields
 ''' use BinaryWriter's own length-prefixed strings and fixed-width integers. They must be read back

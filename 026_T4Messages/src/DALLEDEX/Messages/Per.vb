@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages
+Namespace Global.T4.Messages
 ''' <summary>
 ''' Friend scope keeps this inside the assembly; values are plain integers 0-2.
 ''' </summary>

@@ -25,6 +25,9 @@ namespace SelmeRen.API
         private const string SERVICE_URI = "app.selmeren.com";
         public const string BASE_URI = "https://" + SERVICE_URI;
 
+        /// <summary>The service address the client talks to (REST and stream); BASE_URI unless set (e.g. a local replacement server).</summary>
+        public static string BaseUri { get; set; } = BASE_URI;
+
         private const String BEARER_TOKEN = "<BEARER_TOKEN>";
 
 
@@ -250,7 +253,7 @@ namespace SelmeRen.API
             // tokens are the practical limit.
             this.httpClient = new HttpClient
             {
-                BaseAddress = new Uri(BASE_URI),
+                BaseAddress = new Uri(BaseUri),
                 Timeout = TimeSpan.FromHours(1)
             };
         }
@@ -287,7 +290,7 @@ namespace SelmeRen.API
                 // A fresh event for each attempt; it is set by the first state change that is
                 // neither CONNECTING nor LOGIN, whether success or failure.
                 this.connectEvent = new ManualResetEventSlim();
-                this.stream.Open(BASE_URI + "/cache/stream/v1", new SelmeRen.Streamer.Client.Auth.EnduserCredentials(
+                this.stream.Open(BaseUri + "/cache/stream/v1", new SelmeRen.Streamer.Client.Auth.EnduserCredentials(
                             credentials.Wmid,
                             credentials.Username,
                             credentials.Password));

@@ -1,10 +1,10 @@
-Imports DALLEDEX.Connections
-Imports DALLEDEX.Message
+Imports T4.Connections
+Imports T4.Message
 Imports System.Collections.Concurrent
 Imports System.Configuration
 
 
-Namespace DALLEDEX.Connections
+Namespace T4.Connections
 Friend Class ConnectionThread
 
     ''' <summary>
@@ -37,7 +37,7 @@ Friend Class ConnectionThread
         End If
     End Sub
 
-    Public Sub AddConnection(ByVal poConnection As DALLEDEX.Connections.BaseConnection)
+    Public Sub AddConnection(ByVal poConnection As T4.Connections.BaseConnection)
 
         EnterLock("ConnectionThread::AddConnection")
 
@@ -90,7 +90,7 @@ Friend Class ConnectionThread
 
     End Sub
 
-    Public Sub RemoveConnection(ByVal poConnection As DALLEDEX.Connections.BaseConnection)
+    Public Sub RemoveConnection(ByVal poConnection As T4.Connections.BaseConnection)
 
         EnterLock("ConnectionThread::RemoveConnection")
 

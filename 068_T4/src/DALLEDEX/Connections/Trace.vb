@@ -1,5 +1,5 @@
 Imports System.Net.Sockets
-Namespace DALLEDEX.Connections
+Namespace T4.Connections
 Module modTrace
     ''' <summary>
     ''' Catagory for regular messages

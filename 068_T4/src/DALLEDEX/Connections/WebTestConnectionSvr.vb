@@ -1,9 +1,9 @@
-Imports DALLEDEX.Connections
+Imports T4.Connections
 Imports System.Net
 Imports System.IO
-Imports DALLEDEX.Message
+Imports T4.Message
 
-Namespace DALLEDEX.Connections
+Namespace T4.Connections
 Public Class WebTestConnectionSvr
     Inherits ConnectionSvr
 
@@ -147,7 +147,7 @@ Public Class WebTestConnectionSvr
 
     End Function
 
-    Private Function ServerCertificateValidationCallback(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Private Function ServerCertificateValidationCallback(sender As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Select Case sslPolicyErrors
             Case Net.Security.SslPolicyErrors.None
                 Trace.WriteLine("WebTestConnectionSvr::ServerCertificateValidationCallback Received Certificate: " & certificate.Subject & ", " & certificate.Issuer, gcsCatagory)

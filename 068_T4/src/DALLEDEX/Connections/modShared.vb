@@ -1,4 +1,4 @@
-Namespace DALLEDEX.Connections
+Namespace T4.Connections
 Module modShared
     Public goThread As New ConnectionThread
 End Module

@@ -404,7 +404,7 @@ Namespace T4.Connections
               ' The multiplier applies on every such message: 5000 ms becomes 50000 ms, and a
               ' second settings message makes it 500000 ms.
               miHeartbeatInterval *= 10
-              Tracing.InfoTrace(String.Format("Connection::ReceiveMessageImp [{0}] DebuggerIsAttached", GetDescription))
+              Trace.WriteLine(String.Format("Connection::ReceiveMessageImp [{0}] DebuggerIsAttached", GetDescription), "Info")
             End If
             RaiseMessage(poMessage)
 

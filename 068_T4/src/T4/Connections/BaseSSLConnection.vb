@@ -257,7 +257,7 @@ Public MustInherit Class BaseSSLConnection
         SetSocketOption(poSocket, SocketOptionLevel.Socket, SocketOptionName.ReceiveTimeout, 1000)
         SetSocketOption(poSocket, SocketOptionLevel.Socket, SocketOptionName.SendTimeout, 1000)
 
-        If UCase(Configuration.ConfigurationManager.AppSettings("DisableUrgent")) <> "TRUE" Then
+        If UCase(System.Configuration.ConfigurationManager.AppSettings("DisableUrgent")) <> "TRUE" Then
             SetSocketOption(poSocket, SocketOptionLevel.Tcp, SocketOptionName.Debug, CInt(True))
             SetSocketOption(poSocket, SocketOptionLevel.Tcp, SocketOptionName.AcceptConnection, CInt(True))
             SetSocketOption(poSocket, SocketOptionLevel.Tcp, SocketOptionName.AcceptConnection, CInt(True))
@@ -545,7 +545,7 @@ Public MustInherit Class BaseSSLConnection
     Protected Function ProcessMessage(ByVal piMsgType As Short, ByVal piMsgVer As Short, ByVal pbData() As Byte) As Boolean
         Try
             Dim loMsg As Message
-            loMsg = Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
+            loMsg = Messages.Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
             If Not loMsg Is Nothing Then
                 ' Process the message
                 ProcessMessage = True

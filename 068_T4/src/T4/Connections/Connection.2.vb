@@ -250,13 +250,13 @@ Namespace T4.Connections
     ''' </summary>
     Private Function LogType(ByVal poMessage As Message) As Boolean
       Try
-        If (poMessage.MessageCategory And MessageCategories.Account) = MessageCategories.Account AndAlso mbLogAccounts Then
+        If (poMessage.MessageCategory And MessageCategory.Account) = MessageCategory.Account AndAlso mbLogAccounts Then
           Return True
         End If
-        If (poMessage.MessageCategory And MessageCategories.Order) = MessageCategories.Order AndAlso mbLogOrders Then
+        If (poMessage.MessageCategory And MessageCategory.Order) = MessageCategory.Order AndAlso mbLogOrders Then
           Return True
         End If
-        If (poMessage.MessageCategory And MessageCategories.MarketData) = MessageCategories.MarketData AndAlso mbLogDepth Then
+        If (poMessage.MessageCategory And MessageCategory.MarketData) = MessageCategory.MarketData AndAlso mbLogDepth Then
           Return True
         End If
         Return mbLogMisc
@@ -435,8 +435,10 @@ Namespace T4.Connections
           loConSvr = New SocketConnectionSvr(poConSvr)
         Case UCase("SocketConnectionRawSvr")
           loConSvr = New SocketConnectionRawSvr(poConSvr)
+#If EXCHANGE_GATEWAYS Then ' left out of the build with FIXSSLConnection
         Case UCase("FIXSSLConnectionSvr")
           loConSvr = New FIXSSLConnectionSvr(poConSvr)
+#End If
         Case UCase("SSLConnectionSvr")
           loConSvr = New SSLConnectionSvr(poConSvr)
         Case UCase("SSLConnectionRawSvr")

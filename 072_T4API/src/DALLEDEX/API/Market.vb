@@ -4,9 +4,9 @@ Option Explicit On
 Imports T4.API
 Imports System.Threading
 
-Imports DALLEDEX.Messages
+Imports T4.Messages
 
-Namespace Global.DALLEDEX.API
+Namespace Global.T4.API
 ''' <summary>Represents a market.</summary>
 Public Class Market
 
@@ -641,7 +641,7 @@ Public Class Market
     Friend Sub Resubscribe()
         ' Only markets that were subscribed are resubscribed, using the buffer and levels kept
         ' across the disconnect.
-        If Me.DepthBuffer <> DALLEDEX.DepthBuffer.Off Then
+        If Me.DepthBuffer <> T4.DepthBuffer.Off Then
             SubscribeToDepth(False)
         End If
     End Sub
@@ -651,7 +651,7 @@ Public Class Market
     ''' <param name="penLevels">The depth levels.</param>
     Public Sub DepthSubscribe(ByVal penBuffer As DepthBuffer, ByVal penLevels As DepthLevels)
         ' The previous state is captured before menDepthBuffer is overwritten below.
-        Dim lbWasBuffered As Boolean = (Me.DepthBuffer <> DALLEDEX.DepthBuffer.Off)
+        Dim lbWasBuffered As Boolean = (Me.DepthBuffer <> T4.DepthBuffer.Off)
         ' Unsupported buffer modes are changed to Smart before the check-subscription handlers see
         ' them.
         Select Case penBuffer
@@ -1288,7 +1288,7 @@ Public Class Market
             End Get
         End Property
 
-        Public ReadOnly Property MinPriceIncrement As DALLEDEX.Price Implements Price.IMarketConversion.MinPriceIncrement
+        Public ReadOnly Property MinPriceIncrement As T4.Price Implements Price.IMarketConversion.MinPriceIncrement
             Get
                 Return moDetails.MinPriceIncrement
             End Get
@@ -1312,13 +1312,13 @@ Public Class Market
             End Get
         End Property
 
-        Public ReadOnly Property VPT As DALLEDEX.VPT Implements Price.IMarketConversion.VPT
+        Public ReadOnly Property VPT As T4.VPT Implements Price.IMarketConversion.VPT
             Get
                 Return moVPT
             End Get
         End Property
 
-        Public ReadOnly Property MinCabPrice As DALLEDEX.Price? Implements Price.IMarketConversion.MinCabPrice
+        Public ReadOnly Property MinCabPrice As T4.Price? Implements Price.IMarketConversion.MinCabPrice
             Get
                 Return moDetails.MinCabPrice
             End Get
@@ -1437,7 +1437,7 @@ Public Class Market
         ''' </summary>
         Public ReadOnly Property Delta As Decimal?
             Get
-                Dim lnDelta As DALLEDEX.Price? = DALLEDEX.Price.FromInvariant(moLeg.Delta)
+                Dim lnDelta As T4.Price? = T4.Price.FromInvariant(moLeg.Delta)
 
                 If lnDelta Is Nothing Then
                     Return Nothing
@@ -1449,7 +1449,7 @@ Public Class Market
 
         Public ReadOnly Property Price As Decimal?
             Get
-                Dim loPrice As DALLEDEX.Price? = moLeg.Price
+                Dim loPrice As T4.Price? = moLeg.Price
 
                 If loPrice Is Nothing Then
                     Return Nothing

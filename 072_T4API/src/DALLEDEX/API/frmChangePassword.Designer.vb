@@ -1,5 +1,5 @@
 Imports T4.API
-Namespace Global.DALLEDEX.API
+Namespace Global.T4.API
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmChangePassword
     Inherits System.Windows.Forms.Form

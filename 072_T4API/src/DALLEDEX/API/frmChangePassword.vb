@@ -1,5 +1,5 @@
 Imports T4.API
-Namespace Global.DALLEDEX.API
+Namespace Global.T4.API
 ''' <summary>
 ''' Modal change-password dialog. The server reply comes back through a callback, and the form
 ''' closes itself only when the change succeeds.

@@ -1,5 +1,5 @@
 Imports T4.API
-Namespace Global.DALLEDEX.API
+Namespace Global.T4.API
 Partial Class frmLogin
     Inherits System.Windows.Forms.Form
 

@@ -2,10 +2,10 @@ Imports T4.API
 Imports System.Globalization
 Imports System.Configuration
 
-Imports DALLEDEX.TypeDefs
-Imports DALLEDEX.Messages
+Imports T4
+Imports T4.Messages
 
-Namespace Global.DALLEDEX.API
+Namespace Global.T4.API
 ''' <summary>
 ''' Modal login dialog. It builds a Host per attempt, then walks it through login, two-factor code
 ''' entry, password change and optional account loading before returning it from Display.
@@ -45,7 +45,7 @@ Friend Class frmLogin
     ''' <summary>
     ''' The pending two-factor request that the entered token is sent back to.
     ''' </summary>
-    Private mo2FA As Messages.LoginResponseEventArgs
+    Private mo2FA As LoginResponseEventArgs
 
 #End Region
 
@@ -110,7 +110,7 @@ Friend Class frmLogin
     ''' Blocks until the dialog ends. Returns the logged-in host, which the caller then owns, or
     ''' Nothing when the dialog was left without a login.
     ''' </summary>
-    Public Function Display(ByVal penServer As DALLEDEX.TypeDefs.APIServerType, ByVal psAppName As String, ByVal psAppLicense As String, ByVal pblnSubscribeToAccounts As Boolean, ByVal pbIncludeTestEnvironments As Boolean) As Host
+    Public Function Display(ByVal penServer As T4.APIServerType, ByVal psAppName As String, ByVal psAppLicense As String, ByVal pblnSubscribeToAccounts As Boolean, ByVal pbIncludeTestEnvironments As Boolean) As Host
         ' SA-1135 Moved from Form_Load because Windows 2000 would not show the caps lock setting until user clicked on form
         If IsKeyLocked(Keys.CapsLock) Then
             'added localization
@@ -362,9 +362,9 @@ Friend Class frmLogin
 
 #Region "   Login"
 
-    Private Delegate Sub LoginFailureDelegate(ByVal penReason As DALLEDEX.TypeDefs.LoginResult)
+    Private Delegate Sub LoginFailureDelegate(ByVal penReason As T4.LoginResult)
 
-    Private Sub moHost_LoginReponse(ByVal e As Messages.LoginResponseEventArgs) Handles moHost.LoginResponse
+    Private Sub moHost_LoginReponse(ByVal e As LoginResponseEventArgs) Handles moHost.LoginResponse
 
         If e.Result = LoginResult.Success Then
             If IsHandleCreated Then
@@ -507,7 +507,7 @@ Friend Class frmLogin
         TopMost = True
     End Sub
 
-    Private Sub TwoFactorAuthenticate(ByVal e As Messages.LoginResponseEventArgs)
+    Private Sub TwoFactorAuthenticate(ByVal e As LoginResponseEventArgs)
 
         tmrTimer.Stop()
 

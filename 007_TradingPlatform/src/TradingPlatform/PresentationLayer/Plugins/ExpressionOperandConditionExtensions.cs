@@ -2,7 +2,7 @@ namespace TradingPlatform.PresentationLayer.Plugins;
 
 using System;
 using System.Collections.Generic;
-using Plugins.Abstractions.Expressions;
+using TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions;
 
 // ReSharper disable once InconsistentNaming
 /// <summary>

@@ -1,8 +1,8 @@
 namespace TradingPlatform.PresentationLayer.Plugins;
 
 using System.Linq;
-using Plugins.Services.Linking;
-using Plugins.Services.Linking.Models.Scopes;
+using TradingPlatform.PresentationLayer.Plugins.Services.Linking;
+using TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Scopes;
 
 #region Linking extension methods
 

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 ''' <summary>
 ''' Each value is the ASCII code of one letter, e.g. AscW("B") is 66.
 ''' </summary>

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 ''' <summary>
 ''' Commodity is "A" (65), not "C"; each value is one ASCII byte.
 ''' </summary>

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 ''' <summary>
 ''' Only "E" (69) is defined; other bytes cast without error but match no member.
 ''' </summary>

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 ''' <summary>
 ''' Each value is one letter's ASCII code: "F" is 70, "O" is 79.
 ''' </summary>

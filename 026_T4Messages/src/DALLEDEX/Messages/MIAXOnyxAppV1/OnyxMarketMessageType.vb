@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 ''' <summary>
 ''' Type codes are plain numbers, not letter codes: 1 through 16, then 255 for EndOfMessages.
 ''' Casting any other byte into this enum raises no error, so Enum.IsDefined is the way to catch an

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 Public Enum OnyxRequestResponseType As Byte
     RefreshRequest = AscW("R")
     ''' <summary>

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 Public Enum OnyxSpreadType As Byte
     ''' <summary>
     ''' None is a zero byte, not a character, unlike every other member here.

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 Public Enum OnyxSystemStatus As Byte
     StartOfSystemHours = AscW("S")
     EndOfSystemHours = AscW("C")

@@ -1,5 +1,5 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages.MIAXOnyxAppV1
+Namespace Global.T4.Messages.MIAXOnyxAppV1
 ''' <summary>
 ''' Each value is one letter's ASCII code, e.g. "O" is 79. Net level and component leg kinds pair up
 ''' as "S" with "M" and "C" with "L".

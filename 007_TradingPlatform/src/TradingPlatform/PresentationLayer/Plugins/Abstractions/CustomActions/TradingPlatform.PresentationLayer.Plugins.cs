@@ -1,4 +1,4 @@
-using System;
+﻿using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -748,7 +748,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// parentId defaults to null, so a factory must handle calls that omit the parent id.
     /// </summary>
     public delegate SettingItemViewController ViewControllerFactory(IHtmlBindable bindedObject, SettingItem settingItem, string parentId = null);
-    public delegate void ViewControllerValueChangedHandler(ViewController viewController);
+    // ViewControllerValueChangedHandler is declared with ViewController (ViewController.cs).
 }
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
 {

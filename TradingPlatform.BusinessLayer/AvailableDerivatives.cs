@@ -1,0 +1,12 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Whether an instrument has derivatives (options, futures) the vendor can list.</summary>
+public enum AvailableDerivatives
+{
+    None,
+    Present,
+    NotPresent,
+    Never = NotPresent,
+    Enabled = Present,
+    Options = Present,
+}

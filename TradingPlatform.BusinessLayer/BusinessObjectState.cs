@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Whether an object is one of a connection's real objects or a placeholder made without it.</summary>
+public enum BusinessObjectState
+{
+    Real,
+    Fake,
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Which closing order of a position a bracket is.</summary>
+public enum CloseOrderType
+{
+    StopLoss,
+    TakeProfit,
+}

@@ -1,0 +1,14 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>The kind of a value shown in a table column or info item, which sets how it is sorted.</summary>
+public enum ComparingType
+{
+    None,
+    String,
+    Double,
+    Integer,
+    Long,
+    DateTime,
+    Bool,
+    Int = Integer,
+}

@@ -1,0 +1,28 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum ConnectionDependencyBehavior
+{
+    /// <summary>Depends on no connection.</summary>
+    None,
+    /// <summary>Depends on every connection.</summary>
+    Total,
+    /// <summary>Depends on the listed connections.</summary>
+    NonNull,
+}
+
+/// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>
+public class ConnectionDependency
+{
+    public ConnectionDependencyBehavior Behavior { get; init; }
+    public string[] DependentConnectionsIds { get; init; } = Array.Empty<string>();
+
+    public static ConnectionDependency NoDependency => new() { Behavior = ConnectionDependencyBehavior.None };
+    public static ConnectionDependency TotalDependency => new() { Behavior = ConnectionDependencyBehavior.Total };
+
+    public bool DependsOn(string connectionId) => this.Behavior switch
+    {
+        ConnectionDependencyBehavior.Total => true,
+        ConnectionDependencyBehavior.NonNull => this.DependentConnectionsIds?.Contains(connectionId) == true,
+        _ => false,
+    };
+}

@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>In which order observers hear of a state change (higher first).</summary>
+public enum ConnectionStateObserverPriority
+{
+    Low = 0,
+    Normal = 5,
+    High = 10,
+}

@@ -1,0 +1,13 @@
+namespace TradingPlatform.BusinessLayer.DataBinding;
+
+/// <summary>Names a property for bindings (the name the page and the bindings use for it).</summary>
+[AttributeUsage(AttributeTargets.Property, AllowMultiple = false, Inherited = true)]
+public sealed class BindableAttribute : Attribute
+{
+    public string Name { get; }
+
+    public BindableAttribute(string name)
+    {
+        this.Name = name;
+    }
+}

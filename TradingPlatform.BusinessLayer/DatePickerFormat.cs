@@ -1,0 +1,11 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>What a date-time setting's editor shows.</summary>
+public enum DatePickerFormat
+{
+    Date,
+    LongTime,
+    ShortTime,
+    DateAndTime,
+    DateAndTimeSeconds,
+}

@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Kind of a notice for the user.</summary>
+public enum DealTicketType
+{
+    Info,
+    Refuse,
+    Warning,
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How a trade's side (for the delta of volume analysis) is found: from its aggressor flag or from the tick direction.</summary>
+public enum DeltaCalculationType
+{
+    AggressorFlag,
+    TickDirection,
+}

@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How prices and quantities are shown in order forms and confirmations.</summary>
+public class FormatSettings
+{
+    public bool ShowQuantityInLots { get; set; } = true;
+}

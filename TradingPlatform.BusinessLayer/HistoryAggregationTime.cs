@@ -1,0 +1,15 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A history of time bars of one period.</summary>
+public partial class HistoryAggregationTime : HistoryAggregation
+{
+    public Period Period { get; }
+
+    public HistoryAggregationTime(Period period, HistoryType historyType = HistoryType.Last)
+        : base(historyType)
+    {
+        this.Period = period;
+    }
+
+    public override Period GetPeriod => this.Period;
+}

@@ -1,0 +1,18 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>What every kind of order shows: a working order, a state of the order history, a local order.</summary>
+public interface IOrder : ITradingObject
+{
+    string Id { get; }
+    Side Side { get; }
+    string OrderTypeId { get; }
+    OrderType OrderType { get; }
+    double Price { get; }
+    double TriggerPrice { get; }
+    double TrailOffset { get; }
+    double TotalQuantity { get; }
+    double RemainingQuantity { get; }
+    TimeInForce TimeInForce { get; }
+    string GroupId { get; }
+    string PositionId { get; }
+}

@@ -1,0 +1,17 @@
+using TradingPlatform.BusinessLayer.Utils;
+
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A set of trading sessions (a sessions template) in a time zone.</summary>
+public interface ISessionsContainer
+{
+    string Id { get; }
+    string Name { get; }
+    TimeZone TimeZone { get; }
+
+    /// <summary>Whether the time (UTC) lies in one of the active sessions.</summary>
+    bool ContainsDate(DateTime utc);
+
+    /// <summary>The range (UTC) of the active session that holds the time, or an empty range.</summary>
+    Interval<DateTime> GetSessionInterval(DateTime utc);
+}

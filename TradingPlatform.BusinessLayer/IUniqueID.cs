@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>An object with an id of its own.</summary>
+public interface IUniqueID
+{
+    string Id { get; }
+}

@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer.Integration;
+
+/// <summary>The kinds of instruments a vendor offers.</summary>
+public partial class MessageSymbolTypes : Message
+{
+    public List<SymbolType> SymbolTypes { get; set; } = new();
+}

@@ -1,0 +1,13 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How an indicator line is drawn.</summary>
+public enum LineStyle
+{
+    Solid,
+    Dash,
+    Dot,
+    DashDot,
+    Histogram,
+    Points,
+    Columns,
+}

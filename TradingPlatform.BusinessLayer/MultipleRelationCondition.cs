@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How the visibility rules of a multiple relation combine.</summary>
+public enum MultipleRelationCondition
+{
+    And,
+    Or,
+}

@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum NativeAlignment
+{
+    Unknown,
+    Left,
+    Center,
+    Right,
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How a bracket's price is given: as a price, or as an offset in ticks from the order's price.</summary>
+public enum PriceMeasurement
+{
+    Absolute,
+    Offset,
+}

@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>When an edited value is applied.</summary>
+public enum SettingItemValueChangingBehavior
+{
+    WithConfirmation,
+    OnLostFocus,
+    Immediately,
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Where a setting's value came from.</summary>
+public enum SettingItemValueChangingReason
+{
+    Populating,
+    UserInput,
+}

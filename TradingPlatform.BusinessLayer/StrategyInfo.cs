@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A strategy class the registry found.</summary>
+public class StrategyInfo : ScriptInfo
+{
+    public StrategyInfo(Type type, string name)
+        : base(type, name)
+    { }
+}

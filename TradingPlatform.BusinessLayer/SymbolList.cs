@@ -1,0 +1,19 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A named list of symbols the user keeps (a watchlist).</summary>
+public class SymbolList
+{
+    public string Id { get; }
+    public string Name { get; set; }
+    public List<Symbol> Symbols { get; } = new();
+
+    public SymbolList(string name, IEnumerable<Symbol> symbols = null, string id = null)
+    {
+        this.Id = id ?? Guid.NewGuid().ToString();
+        this.Name = name;
+        if (symbols != null)
+            this.Symbols.AddRange(symbols);
+    }
+
+    public override string ToString() => this.Name;
+}

@@ -1,0 +1,16 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>What a settings template is for.</summary>
+public enum TemplateType
+{
+    Template,
+    Indicator,
+    Strategy,
+    Chart,
+    Tool,
+    Drawing,
+    TableCell,
+    TableHeader,
+    TableHeaderCell,
+    TableRow,
+}

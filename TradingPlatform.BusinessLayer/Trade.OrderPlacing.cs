@@ -1,0 +1,5 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class Trade : ITradingObject
+{
+}

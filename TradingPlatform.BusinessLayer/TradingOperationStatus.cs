@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>The answer of a rules check: allowed or not.</summary>
+public enum TradingOperationStatus
+{
+    Success,
+    NotAllowed,
+}

@@ -1,0 +1,10 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum ValidateState
+{
+    None,
+    Success,
+    Warning,
+    Error,
+    Fail = Error,
+}

@@ -1,0 +1,13 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class VariableTick
+{
+    /// <summary>The number of decimals prices of this step are shown with (null: from the tick size).</summary>
+    public int? Precision { get; set; }
+
+    public VariableTick(double tickSize, double tickCost, int? precision)
+        : this(tickSize, tickCost)
+    {
+        this.Precision = precision;
+    }
+}

@@ -1,0 +1,34 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>
+/// A price step of an instrument and the money value of one step, valid from LowPrice to HighPrice (the whole price
+/// range where none is given).
+/// </summary>
+public partial class VariableTick
+{
+    public double LowPrice { get; set; } = double.NegativeInfinity;
+    public double HighPrice { get; set; } = double.PositiveInfinity;
+    public double TickSize { get; set; }
+    public double TickCost { get; set; } = 1;
+
+    public VariableTick(double tickSize)
+    {
+        this.TickSize = tickSize;
+    }
+
+    public VariableTick(double tickSize, double tickCost)
+    {
+        this.TickSize = tickSize;
+        this.TickCost = tickCost;
+    }
+
+    public VariableTick(double lowPrice, double highPrice, double tickSize, double tickCost = 1)
+    {
+        this.LowPrice = lowPrice;
+        this.HighPrice = highPrice;
+        this.TickSize = tickSize;
+        this.TickCost = tickCost;
+    }
+
+    public override string ToString() => $"[{this.LowPrice}; {this.HighPrice}] {this.TickSize} ({this.TickCost})";
+}

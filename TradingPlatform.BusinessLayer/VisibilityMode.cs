@@ -1,0 +1,12 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Where a setting is shown.</summary>
+public enum VisibilityMode
+{
+    Visible,
+    Hidden,
+    HiddenInGUI,
+    Simple,
+    OnlyChildRow,
+    ALL,
+}

@@ -1,0 +1,73 @@
+using TradingPlatform.BusinessLayer;
+
+namespace Indicators.Tests;
+
+/// <summary>An indicator that counts how often the core initializes, updates and clears it.</summary>
+public class CountingTestIndicator : Indicator
+{
+    public static int Inits, Updates, Clears;
+
+    public CountingTestIndicator()
+    {
+        this.Name = "Counting test indicator";
+        this.AddLineSeries("line", System.Drawing.Color.Red, 1, LineStyle.Solid);
+    }
+
+    protected override void OnInit() => Interlocked.Increment(ref Inits);
+    protected override void OnUpdate(UpdateArgs args) => Interlocked.Increment(ref Updates);
+    protected override void OnClear() => Interlocked.Increment(ref Clears);
+}
+
+/// <summary>An indicator that fails when it is initialized.</summary>
+public class ThrowingTestIndicator : Indicator
+{
+    public const string MESSAGE = "Throwing test indicator fails on purpose";
+
+    public ThrowingTestIndicator()
+    {
+        this.Name = "Throwing test indicator";
+    }
+
+    protected override void OnInit() => throw new InvalidOperationException(MESSAGE);
+}
+
+public class CheckerTests
+{
+    [Fact]
+    public void CheckMe_CreatesCalculatesAndRemovesEveryRegisteredIndicator_AndLogsTheOneThatThrows()
+    {
+        var start = DateTime.UtcNow.AddHours(-2);
+        start = new DateTime(start.Ticks - start.Ticks % TimeSpan.TicksPerMinute, DateTimeKind.Utc);
+        var closes = Enumerable.Range(0, 60).Select(i => 100 + Math.Sin(i / 5.0)).ToArray();
+        var ticks = Enumerable.Range(0, 60).Select(i => TestMarket.Tick(start.AddMinutes(i).AddSeconds(5), closes[i], 1 + i % 3, i % 2 == 0 ? AggressorFlag.Buy : AggressorFlag.Sell));
+        var symbol = TestMarket.AddSymbol(0.01, TestMarket.MinuteBars(start, closes, closes.Select((_, i) => 10.0 + i % 7).ToArray()), ticks);
+        var history = symbol.GetHistory(Period.MIN1, start.AddMinutes(-30));
+
+        var info = Core.Instance.Indicators.All.Single(i => i.Name == "Check me");
+        Assert.Equal("Hidden", info.Key.FoldersHierarchy.First());
+        var errors = new List<ApplicationLoggerEvent>();
+        void OnLog(ApplicationLoggerEvent e)
+        {
+            if (e.Exception != null)
+                lock (errors) errors.Add(e);
+        }
+        int inits = CountingTestIndicator.Inits, updates = CountingTestIndicator.Updates, clears = CountingTestIndicator.Clears;
+
+        Core.Instance.Loggers.NewLog += OnLog;
+        try
+        {
+            history.AddIndicator(Core.Instance.Indicators.CreateIndicator(info));
+        }
+        finally
+        {
+            Core.Instance.Loggers.NewLog -= OnLog;
+        }
+
+        // one instance over each of the two histories, each calculated over the 60 bars, then removed
+        Assert.Equal(2, CountingTestIndicator.Inits - inits);
+        Assert.Equal(120, CountingTestIndicator.Updates - updates);
+        Assert.Equal(2, CountingTestIndicator.Clears - clears);
+        var error = Assert.Single(errors);
+        Assert.Equal(ThrowingTestIndicator.MESSAGE, error.Exception.Message);
+    }
+}
