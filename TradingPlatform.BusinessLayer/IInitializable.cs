@@ -2,5 +2,5 @@ namespace TradingPlatform.BusinessLayer;
 
 public interface IInitializable
 {
-    void Initialize();
+    void Initialize(object args = null);
 }

@@ -24,8 +24,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Argu
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition.Models { }
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ContainerViewControllers { }
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Lookup { }
-namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.PictureViewController { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO { }
 namespace ﾠ { }
 namespace 넎 { }
 namespace TradingPlatform.BusinessLayer.Controls { }
+namespace TradingPlatform.Renderers { }
+namespace TradingPlatform.PresentationLayer.Plugins.Options.Elements { }
+namespace TradingPlatform.BusinessLayer.Rtd { }
+namespace TradingPlatform.BusinessLayer.Utils.JsonConverters { }
+namespace EmulatorBasedHelper.Helpers { }

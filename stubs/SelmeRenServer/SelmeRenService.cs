@@ -70,7 +70,7 @@ namespace SelmeRenServer
             builder.WebHost.ConfigureKestrel(k => k.Listen(IPAddress.Loopback, port));
             server.app = builder.Build();
             server.app.UseWebSockets();
-            server.app.MapPost("/auth/p/authenticate/v0/", server.AuthenticateAsync);
+            server.app.MapPost("/auth/p/authenticate/v0/", (Func<HttpContext, Task<IResult>>)server.AuthenticateAsync);
             server.app.MapGet("/quote/version", () => Json(new JObject { ["version"] = "1" }));
             server.app.MapGet("/data/lookup.json", server.Lookup);
             server.app.MapGet("/data/getSymbolList.json", server.SymbolList);

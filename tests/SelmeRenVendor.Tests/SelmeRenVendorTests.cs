@@ -141,7 +141,7 @@ public class SelmeRenVendorTests : IClassFixture<SelmeRenServiceFixture>
         fixture.Server.PublishTrade("SPY", 504, 20, today.AddDays(-3).AddHours(15));
         fixture.Server.PublishTrade("SPY", 499, 5, today.AddDays(-3).AddHours(16));
         fixture.Server.PublishTrade("SPY", 502, 7, today.AddDays(-2).AddHours(14));
-        fixture.Server.PublishTrade("SPY", 510, 1, today.AddHours(-1)); // outside the period
+        fixture.Server.PublishTrade("SPY", 510, 1, today.AddMinutes(1)); // outside the period
 
         var connection = CreateConnection(SelmeRenServiceFixture.Password);
         Assert.True(connection.Connect().Success);

@@ -1,6 +1,5 @@
 using TradingPlatform.BusinessLayer;
 using System;
-using static TradingPlatform.PresentationLayer.Plugins.ViewControllers.PictureViewController;
 using System.IO;
 using FluentFTP.Helpers;
 

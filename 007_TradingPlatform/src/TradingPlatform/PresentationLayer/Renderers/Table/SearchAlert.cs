@@ -17,7 +17,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             this.SearchAlert = true;
         }
 
-        public override bool Check(object obj, List<CustomActions.RunActionHandler> actionsRun, IColumnDefinitionProvider columnDefinition)
+        public override bool Check(object obj, List<Plugins.CustomActions.RunActionHandler> actionsRun, IColumnDefinitionProvider columnDefinition)
         {
             var turnExecuted = false;
             try
@@ -76,7 +76,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             return new TableAlertCondition();
         }
 
-        public override CustomActions.CustomAction CreateActionInstance(CustomActions.CustomActionType code, AlertBase alert)
+        public override Plugins.CustomActions.CustomAction CreateActionInstance(Plugins.CustomActions.CustomActionType code, AlertBase alert)
         {
             return CustomActions.CustomAction.Create(code, alert);
         }

@@ -16,7 +16,6 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.JsonConverters;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions;
-using ErrorEventArgs = TradingPlatform.BusinessLayer.ErrorEventArgs;
 namespace TradingPlatform.PresentationLayer.Renderers.Table
 {
     /// <summary>

@@ -115,7 +115,6 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
     public bool LockFilter;
     public bool LockSorting;
     public TableGridType ShowGrid = TableGridType.All;
-    private 난.난낸.nx nxHelper;
     private System.Action pendingAction;
     private int pendingCounter;
     private TableFormatTotalHandler formatTotalHandler;
