@@ -7,7 +7,7 @@ namespace TradingPlatform.BusinessLayer;
 public partial class ConnectionResult
 {
     [ProtoMember(1)]
-    public ConnectionResultState State { get; set; }
+    public ConnectionState State { get; set; }
 
     [ProtoMember(2)]
     public string Message { get; set; }
@@ -15,16 +15,16 @@ public partial class ConnectionResult
     [ProtoMember(3)]
     public string AdditionalInfo { get; set; }
 
-    public bool Success => this.State == ConnectionResultState.Success;
+    public bool Success => this.State == ConnectionState.Success;
 
     public static ConnectionResult CreateSuccess(string message = null, string additionalInfo = null)
-        => new() { State = ConnectionResultState.Success, Message = message, AdditionalInfo = additionalInfo };
+        => new() { State = ConnectionState.Success, Message = message, AdditionalInfo = additionalInfo };
 
     public static ConnectionResult CreateFail(string message = null, string additionalInfo = null)
-        => new() { State = ConnectionResultState.Fail, Message = message, AdditionalInfo = additionalInfo };
+        => new() { State = ConnectionState.Fail, Message = message, AdditionalInfo = additionalInfo };
 
     public static ConnectionResult CreateCancelled(string message = null)
-        => new() { State = ConnectionResultState.Cancelled, Message = message };
+        => new() { State = ConnectionState.Cancelled, Message = message };
 
     public override string ToString() => $"{this.State}: {this.Message}";
 }

@@ -13,4 +13,8 @@ public enum ConnectionState
     Release,
 
     Fail = Failed,
+
+    // how a connect attempt ended (ConnectionResult.State): vendors name success Success or Connected
+    Success = Connected,
+    Cancelled = 8,
 }

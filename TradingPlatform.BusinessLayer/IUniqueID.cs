@@ -3,5 +3,5 @@ namespace TradingPlatform.BusinessLayer;
 /// <summary>An object with an id of its own.</summary>
 public interface IUniqueID
 {
-    string Id { get; }
+    string UniqueId { get; }
 }

@@ -29,7 +29,7 @@ namespace TradingPlatform.DataLayer.ExternalMarketDataVendor
         /// This predicate can be customized from outside based on SymbolId.
         public Predicate<string> AllowCalculateQuoteAssetVolumePredicate { private get; set; }
 
-        public ConnectionResult Connect(ConnectRequestParameters connectRequestParameters, Predicate<Quantower.API.Client.Models.QInstrument> instrumentsFilter, Quantower.API.Client.Models.QClientProvidedData providedData = Quantower.API.Client.Models.QClientProvidedData.All)
+        public ConnectionResult Connect(ConnectRequestParameters connectRequestParameters, Predicate<HistoryGateway.Client.Models.QInstrument> instrumentsFilter, HistoryGateway.Client.Models.QClientProvidedData providedData = HistoryGateway.Client.Models.QClientProvidedData.All)
         {
             m_ExternalMarketDataVendorInternal = new ExternalMarketDataVendorInternal(StringResources.ExternalVendorKey(), instrumentsFilter, AllowCalculateQuoteAssetVolumePredicate, providedData);
             var connectResult = m_ExternalMarketDataVendorInternal.Connect(connectRequestParameters);

@@ -7,10 +7,10 @@ namespace TradingPlatform.BusinessLayer.Integration;
 /// </summary>
 public abstract partial class Vendor
 {
-    /// <summary>Messages the vendor pushes; the connection that owns the vendor listens.</summary>
-    internal event Action<Message> NewMessage;
+    /// <summary>Messages the vendor pushes; the connection that owns the vendor (or a vendor that wraps it) listens.</summary>
+    public event EventHandler<VendorEventArgs> NewMessage;
 
-    protected void PushMessage(Message message) => this.NewMessage?.Invoke(message);
+    protected void PushMessage(Message message) => this.NewMessage?.Invoke(this, new VendorEventArgs(message));
 
     public virtual ConnectionResult Connect(ConnectRequestParameters connectRequestParameters) => ConnectionResult.CreateSuccess();
 

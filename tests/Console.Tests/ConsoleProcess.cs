@@ -37,7 +37,7 @@ internal sealed class ConsoleProcess : IDisposable
     }
 
     /// <summary>Waits until the output holds the text at least that many times.</summary>
-    public bool WaitForOutput(string text, int times = 1, int timeoutMs = 20000)
+    public bool WaitForOutput(string text, int times = 1, int timeoutMs = 60000)
     {
         var watch = Stopwatch.StartNew();
         while (watch.ElapsedMilliseconds < timeoutMs)

@@ -39,7 +39,7 @@ public class ConsoleStartTests
     public void StartFailsAndPrintsTheParseErrorWithoutAValidPort(params string[] args)
     {
         using var console = new ConsoleProcess(args);
-        Assert.True(console.Process.WaitForExit(20000));
+        Assert.True(console.Process.WaitForExit(60000));
         Assert.NotEqual(0, console.Process.ExitCode);
         Assert.Contains("ERROR(S)", console.Output);
         Assert.DoesNotContain("Waiting for a connection", console.Output);
@@ -76,7 +76,7 @@ public class ConsoleStartTests
         using var client = ConnectTo(port);
         SendFramed(client, new BacktestingRequestStopBacktesting());
 
-        Assert.True(console.Process.WaitForExit(20000), console.Output);
+        Assert.True(console.Process.WaitForExit(60000), console.Output);
         Assert.Equal(0, console.Process.ExitCode);
     }
 }

@@ -25,7 +25,7 @@ internal class AccountAlertTemplate : 난.AlertMonitorTemplate
     protected override void SetLeftOperand()
     {
         // A non-Account object gives a null account in the operand instead of throwing.
-        _leftOperand = new AccountOperand(order as Account, 난.g.qf.냣낫());
+        _leftOperand = new AccountOperand(order as Account, global::g.qf.냣낫());
     }
 
     protected override void SetCondition()

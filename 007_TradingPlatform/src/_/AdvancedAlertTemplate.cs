@@ -25,7 +25,7 @@ internal class AdvancedAlertTemplate : 난.AlertMonitorTemplate
     protected override void SetLeftOperand()
     {
         // A non-Symbol object gives a null symbol in the operand instead of throwing.
-        _leftOperand = new SymbolOperand(order as Symbol, 난.g.qf.냐());
+        _leftOperand = new SymbolOperand(order as Symbol, global::g.qf.냐());
     }
 
     protected override void SetCondition()

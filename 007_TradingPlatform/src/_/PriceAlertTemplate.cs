@@ -24,7 +24,7 @@ internal class PriceAlertTemplate : 난.AlertMonitorTemplate
     protected override void SetLeftOperand()
     {
         // A non-Symbol object gives a null symbol in the operand instead of throwing.
-        _leftOperand = new SymbolOperand(order as Symbol, 난.g.qf.낰날());
+        _leftOperand = new SymbolOperand(order as Symbol, global::g.qf.낰날());
     }
 
     protected override void SetCondition()

@@ -9,5 +9,10 @@ namespace TradingPlatform.PresentationLayer.Plugins
         OKCancel,
         YesNoCancel = 3,
         YesNo,
+        Cancel,
+        No,
+        Ok,
+        OkCancel,
+        Yes,
     }
 }

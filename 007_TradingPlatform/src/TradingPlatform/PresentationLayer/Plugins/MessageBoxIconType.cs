@@ -8,6 +8,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
         Question,
         Info,
         Error,
-        Alert
+        Alert,
+        None,
+        Warning,
     }
 }

@@ -10,5 +10,6 @@ namespace TradingPlatform.PresentationLayer.Plugins
         Cancel,
         Yes = 6,
         No,
+        Ok,
     }
 }

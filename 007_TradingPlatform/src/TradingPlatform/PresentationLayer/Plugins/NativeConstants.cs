@@ -45,7 +45,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// The element is stretched to fill the available height.
         /// </summary>
-        Stretch
+        Stretch,
+        Fill,
     }
 
     /// <summary>
@@ -60,7 +61,23 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// All menus will be hide without last one
         /// </summary>
-        Classic
+        Classic,
+        Action,
+        AfterClose,
+        AlwaysClose,
+        Application,
+        Check,
+        CheckboxChange,
+        ClickWithClose,
+        Command,
+        Default,
+        KeepCheckboxMenuOpened,
+        KeepMenuOpen,
+        Left,
+        LeftButton,
+        LeftClick,
+        MouseMove,
+        Single,
     }
 
     /// <summary>
@@ -75,7 +92,9 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Close the existing window.
         /// </summary>
-        Close
+        Close,
+        Ignore,
+        None,
     }
 
     /// <summary>
@@ -90,7 +109,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Specifies that the item must adhere to an exact size.
         /// </summary>
-        Pixel
+        Pixel,
+        Absolute,
     }
 
     /// <summary>
@@ -106,6 +126,12 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// Vertical splitter type.
         /// </summary>
         Vertical,
+        Column,
+        ColumnToResize,
+        Height,
+        LeftRight,
+        Row,
+        TopBottom,
     }
 
     /// <summary>
@@ -128,7 +154,18 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// The window can be resized by dragging edges, but does display a grip in the bottom-right corner.
         /// </summary>
-        CanResizeWithGrip
+        CanResizeWithGrip,
+        AllDirections,
+        Empty,
+        Fixed,
+        NoBorder,
+        NoMinimize,
+        None,
+        NotResizable,
+        OnlyHeight,
+        ResizeBottomWidth,
+        Scalable,
+        WithBorder,
     }
 
     /// <summary>
@@ -147,7 +184,45 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// [TBU-60008] ONE popup at time but it can be change to normal
         /// </summary>
-        PopupEditing
+        PopupEditing,
+        AlwaysOnTop,
+        Auto,
+        Closable,
+        CloseWhenLosingFocus,
+        CustomClosing,
+        Default,
+        Dialog,
+        DoesNotShareFocus,
+        Embedded,
+        FloatingTool,
+        HideOnMoving,
+        Hoverable,
+        Indivudual,
+        ManagedPlugin,
+        MiddleWindow,
+        Modal,
+        ModalWindow,
+        NormalWindow,
+        Normal_ChildWindowOfMainPlatformWindow,
+        NotAffectedByDefaultButton,
+        OnlyOneInstance,
+        OpenModal,
+        OwnedByApplicationWindow,
+        Plugin,
+        PopupMenu,
+        PopupWindow,
+        Regular,
+        SIMPLE,
+        Single,
+        SingleInstance,
+        SingleWindow,
+        Standard,
+        Standart,
+        Tab,
+        ToolWindow,
+        TopMost,
+        Window,
+        WindowMode,
     }
 
     /// <summary>
@@ -170,7 +245,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// ToolWindow is the last border style.
         /// </summary>
-        ToolWindow
+        ToolWindow,
+        Normal,
     }
 
     /// <summary>
@@ -204,7 +280,76 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Default position will be at mouse position but centered by mouse
         /// </summary>
-        CenterScreenByCurrentMousePosition = 5
+        CenterScreenByCurrentMousePosition = 5,
+        Absolute,
+        AppCenter,
+        ApplicationRight,
+        AtCenterWindowsParent,
+        AtParentWindowCenter,
+        AtScreenCenter,
+        Background,
+        BottomLeft,
+        BottomRight,
+        ByCursor,
+        CascadeWithSearch,
+        Center,
+        CenterCurrentScreen,
+        CenterDevice,
+        CenterOfAllScreens,
+        CenterOfMousePosition,
+        CenterOfMousePositionCentered,
+        CenterOfParent,
+        CenterOnOwner,
+        CenterOnScreen,
+        CenterOwnerWindow,
+        CenterParent,
+        CenterTerminal,
+        CenterWindow,
+        Centered,
+        CursorCenter,
+        Custom,
+        Default,
+        DefaultLocation,
+        DockLeft,
+        FromConfigDialog,
+        FromConfigPanel,
+        GlobalCursorCenter,
+        GlobalCursorGravity,
+        Holder,
+        InCenterOfMonitor,
+        LastCachedPosition,
+        LastSaved,
+        MainWindowCenter,
+        Manually,
+        Mouse,
+        MouseCoordinates,
+        MouseCursorRelative,
+        MousePosition,
+        NearCursor,
+        OnCursor,
+        Owner,
+        OwnerCenter,
+        Parent,
+        ParentCenter,
+        ParentDialogCenter,
+        Relative,
+        RelativeToPluginGroup,
+        RelativeToPointer,
+        RightBelowParent,
+        Screen,
+        ScreenCenter,
+        ScreenCenterElseLastWindowCenter,
+        SelectableByUser,
+        SpecifiedPosition,
+        ToCursor,
+        TopLeft,
+        TopLeftCorner,
+        UnderChild,
+        UnderCursor,
+        View,
+        WindowMouseLocation,
+        WindowsCenter,
+        WorkingArea,
     }
 
     /// <summary>
@@ -220,7 +365,25 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Size defined by method parameters
         /// </summary>
-        ManualSize = 2
+        ManualSize = 2,
+        Absolute,
+        Auto,
+        ContentWindowSize,
+        CustomSize,
+        Explicit,
+        FillHeight,
+        FitContent,
+        FixedFromTemplate,
+        FullScreenOverTerminal,
+        Last,
+        LastSaved,
+        Manual,
+        MinSize,
+        PackSize,
+        Popup,
+        Standart,
+        UseHtmlWindowSize,
+        WindowContentSize,
     }
 
     /// <summary>
@@ -255,7 +418,10 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Adds plugin to taskbar with default icon.
         /// </summary>
-        InTaskbar
+        InTaskbar,
+        Default,
+        Enable,
+        Pinned,
     }
 
     /// <summary>
@@ -276,5 +442,12 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// are implicit.
         /// </summary>
         AllowOnlyStickTo,
+        Both,
+        Enabled,
+        InAllTabsAndWindows,
+        LeftScreenBorder,
+        OnMove,
+        StickyEnabled,
+        StickyVisibility,
     }
 }

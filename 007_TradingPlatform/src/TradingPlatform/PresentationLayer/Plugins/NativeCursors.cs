@@ -25,6 +25,11 @@ namespace TradingPlatform.PresentationLayer.Plugins
         HSplit,
         SizeAll,
         SizeNS,
-        VSplitScroll
+        VSplitScroll,
+        HorizontalScroll,
+        HorizontalSplit,
+        Move,
+        VerticalScroll,
+        VerticalSplit,
     }
 }

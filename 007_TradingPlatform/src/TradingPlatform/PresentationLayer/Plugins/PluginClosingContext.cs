@@ -21,7 +21,22 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Closing was performed by closing app.
         /// </summary>
-        CloseApplication
+        CloseApplication,
+        Automatic,
+        Cancel,
+        CloseButtonClick,
+        CloseRequestByConnectPluginToPrams,
+        ClosedByUserAction,
+        ClosedInternally,
+        Default,
+        ForceClose,
+        IgnoreUnsavedData,
+        KeepCache,
+        ManualClose,
+        Security,
+        Undefined,
+        UserAction,
+        UserInitiated,
     }
 
 }

@@ -12,6 +12,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Plugin's instance loaded from *.wrks.
         /// </summary>
-        LoadedFromWrk
+        LoadedFromWrk,
+        Direct,
     }
 }

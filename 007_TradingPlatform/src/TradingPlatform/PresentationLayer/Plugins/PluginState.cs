@@ -29,5 +29,23 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// Internal. Do not use.
         /// </summary>
         Populated = 50,
+        Active,
+        Attached,
+        BeforeShow,
+        InitializeApplication,
+        InitializedHidden,
+        InitializedVisible,
+        Initializing,
+        InitializingFocusedContent,
+        LaunchCompleted,
+        Loaded,
+        PopulatedFromWorkspace,
+        Populating,
+        Refresh,
+        Running,
+        Started,
+        Stopping,
+        WindowLoaded,
+        WindowShown,
     }
 }

@@ -13,6 +13,29 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// It can be placed on the platform layer, but also as a standalone window plugin, no restrictions to this style.
         /// Currently unused.
         /// </summary>
-        Other = 1
+        Other = 1,
+        Alert,
+        Child,
+        Custom,
+        Dialog,
+        FullScreen,
+        GUI,
+        Indicator,
+        Inner,
+        InnerPlugin,
+        Modal,
+        Native,
+        Normal,
+        OverlapWindow,
+        Permanent,
+        Plugin,
+        ResizebleWindow,
+        Screen,
+        ToolWindow,
+        Transparent,
+        Utility,
+        WINDOW,
+        Window,
+        Workspace,
     }
 }

@@ -21,7 +21,13 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// Difference is computed by custom value.
         /// </summary>
         [Description("By custom value")]
-        ByCustomValue
+        ByCustomValue,
+        AdjustToSecurityPrice,
+        CurrentPrice,
+        Custom,
+        Difference,
+        Offset,
+        PriceGap,
     }
 
 }

@@ -280,7 +280,51 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// </summary>
         [ThemeColorDescription("panelsMisc", "Misc category", "Categories")]
         MiscCategory,
-        #endregion
+        #endregion,
+        AccentColor,
+        AccentHoverColor,
+        AccentTextColor,
+        ActiveStatusColor,
+        ActiveTextColor,
+        AnalyticsCategoryColor,
+        BuyActiveColor,
+        BuyColor,
+        BuyHoverColor,
+        ContextMenuBackColor,
+        ContextMenuBackHoverColor,
+        ContextMenuDisabledTextColor,
+        ContextMenuTextColor,
+        DangerColor,
+        DisabledTextColor,
+        InfoColor,
+        InformationalCategoryColor,
+        Link1Color,
+        Link2Color,
+        Link3Color,
+        Link4Color,
+        Link5Color,
+        MiddleBackColor,
+        MiscCategoryColor,
+        PortfolioCategoryColor,
+        PrimaryBackColor,
+        PrimaryBorderColor,
+        PrimaryTextColor,
+        SecondaryBackColor,
+        SecondaryBorderColor,
+        SecondaryTextColor,
+        SellActiveColor,
+        SellColor,
+        SellHoverColor,
+        SuccessColor,
+        SuccessHoverColor,
+        TemplatesCategoryColor,
+        TradingCategoryColor,
+        WarningColor,
+        WarningStatusColor,
+        WindowBackColor,
+        WindowExternalBorderColor,
+        WindowFocusedBorderColor,
+        WindowInternalBorderColor,
     }
 
     /// <summary>
@@ -299,6 +343,15 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// The color theme is temporary and is not stored in memory.
         /// </summary>
-        Temporary
+        Temporary,
+        BuiltIn,
+        Dark,
+        LIGHT,
+        Predefined,
+        Standard,
+        System,
+        Temp,
+        User,
+        UserCreated,
     }
 }

@@ -253,7 +253,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
 		/// </summary>
 		private readonly FontFamily defaultFontFamily = new FontFamily(g.qf.낭냁());
 	}
-	public static class Resources
+	public static partial class Resources
 	{
 		public static Fonts Fonts
 		{

@@ -3,7 +3,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTools
 	using System.Collections.Generic;
 	using System.Drawing;
 	using TradingPlatform.BusinessLayer;
-	using TradingPlatform.PresentationLayer.Plugins.Resources;
+	using static TradingPlatform.PresentationLayer.Plugins.Resources;
 	using TradingPlatform.BusinessLayer.Utils;
 
 	/// <summary>

@@ -4,6 +4,8 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions.Table;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions.Trading;
+using Dallanix.Plugins.Obveno.CustomActions;
 
 namespace TradingPlatform.PresentationLayer.Plugins.CustomActions;
 
@@ -150,9 +152,11 @@ public abstract class CustomAction : ICustomAction
             CustomActionType.TelegramMessage => new TelegramMessageCustomAction(context),
             CustomActionType.Sound => new SoundCustomAction(context),
             CustomActionType.Webhook => new WebhookCustomAction(context),
+#if AREA_TABLE // the table renderer (and its row actions) is not in the build yet
             CustomActionType.ColoringRow => new FillRowCustomAction(context),
             CustomActionType.ColoringCell => new FillRowCustomAction(context),
             CustomActionType.HidingRow => new HidingRowCustomAction(context),
+#endif
             CustomActionType.PlaceOrder => new PlaceOrderCustomAction(context),
             CustomActionType.PlaceBuyMarkerOrder => new PlaceBuyMarkerOrderCustomAction(context),
             CustomActionType.PlaceSellMarkerOrder => new PlaceSellMarkerOrderCustomAction(context),

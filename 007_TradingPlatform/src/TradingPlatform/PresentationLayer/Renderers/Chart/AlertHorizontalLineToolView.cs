@@ -5,7 +5,7 @@ using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Drawing;
 using TradingPlatform.PresentationLayer.Plugins;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 using D = TradingPlatform.BusinessLayer.Chart.DrawingType;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart;

@@ -26,7 +26,7 @@ using Color = System.Drawing.Color;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Drawings;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Indicator;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Events;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -7,7 +7,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.PresentationLayer.Plugins;
-	using TradingPlatform.PresentationLayer.Plugins.Resources;
+	using static TradingPlatform.PresentationLayer.Plugins.Resources;
 
 	public abstract class ChartTableRenderer<TField> : VolumeAnalysisBaseRenderer, IChartDockableRenderer, ILifeless
 	{

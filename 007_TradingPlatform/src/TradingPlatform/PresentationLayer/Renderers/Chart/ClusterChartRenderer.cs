@@ -10,7 +10,7 @@ using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Cluster.Imbalance;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

@@ -2,7 +2,7 @@ using System.Drawing;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnalysis;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 

@@ -4,7 +4,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 	using System.Drawing;
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.PresentationLayer.Plugins;
-	using TradingPlatform.PresentationLayer.Plugins.Resources;
+	using static TradingPlatform.PresentationLayer.Plugins.Resources;
 
 	public abstract class ToolButton
 	{

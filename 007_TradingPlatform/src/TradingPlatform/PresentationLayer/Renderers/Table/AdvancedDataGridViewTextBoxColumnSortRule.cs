@@ -16,6 +16,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Дата.
         /// </summary>
-        Date
+        Date,
+        Alfavit,
+        Automatic,
+        DateTime,
+        Decimal,
+        NumericNoFunc,
     }
 }

@@ -6,7 +6,7 @@ using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 using TradingPlatform.PresentationLayer.Renderers.ScrollBar;
 using HidingRowCustomAction = TradingPlatform.PresentationLayer.Plugins.CustomActions.Table.HidingRowCustomAction;
 #endregion

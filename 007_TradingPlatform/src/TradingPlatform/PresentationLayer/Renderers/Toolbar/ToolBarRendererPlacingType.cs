@@ -3,5 +3,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
     /// <summary>
     /// Layout direction of the toolbar items.
     /// </summary>
-    public enum ToolBarRendererPlacingType { Horisontal, Vertical }
+    public enum ToolBarRendererPlacingType { Horisontal, Vertical,
+    Horizontal,
+    Right,
+    Wrap,
+ }
 }

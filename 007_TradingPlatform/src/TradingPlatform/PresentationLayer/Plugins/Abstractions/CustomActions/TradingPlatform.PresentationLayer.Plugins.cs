@@ -127,6 +127,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.M
         Repeat = 1,
         [Description("Remove")]
         Remove = 2,
+        None,
+        Restart,
     }
     /// <summary>
     /// Active is 0, so an unset status reads as Active.
@@ -136,6 +138,13 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.M
         Active = 0,
         Fired = 1,
         Paused = 2,
+        Block,
+        Detached,
+        DisableToEnable,
+        Running,
+        Stopped,
+        Unblock,
+        Undefined,
     }
     public enum AlertMonitorType
     {
@@ -147,6 +156,15 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.M
         Symbol = 2,
         [Description("Account alert")]
         Account = 3,
+        ACCOUNT,
+        ADVANCED,
+        PRICE,
+        Panorama,
+        Permanent,
+        SYMBOL,
+        Simple,
+        Touch,
+        Unknown,
     }
     /// <summary>
     /// Values are display-style text with spaces and punctuation, such as "Spread, %" and "Prev.
@@ -244,6 +262,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions
         CrossAbove = 9,
         [Description("Cross below")]
         CrossBelow = 10,
+        GreaterThan,
+        Higher,
+        IsFalse,
+        IsTrue,
     }
     public enum ExpressionOperandDataType
     {
@@ -252,6 +274,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions
         DateTime = 2,
         Integer = 3,
         Long = 4,
+        Boolean,
+        Indicator,
+        Number,
     }
     /// <summary>
     /// Both is 0 and is therefore the value of an operand side that was never set.
@@ -266,6 +291,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions
     {
         Binary = 0,
         Unary = 1,
+        Condition,
+        Custom,
+        Indicator,
+        Operand,
+        Parameter,
     }
     /// <summary>
     /// Adds a right operand and a condition to IExpression. An expression that is not an
@@ -380,6 +410,13 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions
         ClosePositionBySymbol = 24,
         [Description("Webhook")]
         Webhook = 25,
+        AddAlert,
+        AddHandler,
+        AlertRepeat,
+        DeactivateAlert,
+        DisableHandler,
+        ModifyHandler,
+        RemoveHandler,
     }
     public interface IAlertsManager : IEnumerable<IAlertMonitor>, IEnumerable, ICustomizable, IDisposable
     {
@@ -466,6 +503,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom
         OpenSellOEPlugin = 12,
         [Description("Switch workspace")]
         SwitchWorkspace = 13,
+        Category_WatchList,
+        InstrumentLookupPanel,
+        InstrumentLookupPanelWithFilter,
+        OpenSelectedSymbol,
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.Notification
@@ -485,6 +526,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.OrderEntry
     {
         Single = 0,
         Multiple = 1,
+        Multi,
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.Plugins.PluginParameters
@@ -493,6 +535,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.Plugins.PluginParameters
     {
         Date = 0,
         DateTime = 1,
+        Classic,
+        DATE,
+        DATETIME,
+        PlatformSelectorUsing24HrsTime,
+        Range,
+        dateTimePickers,
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
@@ -569,6 +617,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
         AggressorFlag = 0,
         TickDirection = 1,
         Default = 2,
+        BidAsk,
+        IntraDay,
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils
@@ -607,6 +657,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
         Started = 0,
         Closed = 1,
         OutOfView = 2,
+        Enabled,
     }
     /// <summary>
     /// Members step by 10, so the numbers are not indices or ordinals. None (0) is what an unset
@@ -626,6 +677,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
         ByDelta = 40,
         [Description("Custom")]
         Custom = 50,
+        Abbreviate,
     }
     public enum VolumeProfileOutOfValueAreaColoringMode
     {
@@ -635,6 +687,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
         Shadow = 1,
         [Description("Custom color")]
         CustomColor = 2,
+        Custom,
+        Original,
     }
     public enum VolumeProfileValueAreaView
     {
@@ -644,6 +698,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
         AreaOnly = 1,
         [Description("Full view")]
         FullView = 2,
+        StyledBackground,
     }
     public enum VolumeProfileVisualizationFillType
     {
@@ -651,6 +706,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
         Gradient = 0,
         [Description("Solid")]
         Solid = 1,
+        Intensity,
     }
     public enum VolumeProfileVisualizationMode
     {
@@ -725,22 +781,44 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     {
         Exclude = 0,
         Include = 1,
+        Filter,
+        Ignore,
     }
     public enum ButtonViewControllerBehavior
     {
         Standard = 0,
         Checkbox = 1,
         RadioButton = 2,
+        CheckBox,
+        Switcher,
+        Toggle,
     }
     public enum SelectionMode
     {
         SingleSelect = 0,
         MultiSelect = 1,
+        AvailableSelect,
+        Multi,
+        Multiple,
+        MultipleWithButtonSelectAll,
+        Normal,
+        SYMBOLS,
+        Single,
     }
     public enum SymbolLookupViewControllerFiltrationType
     {
         Exclude = 0,
         Include = 1,
+        AllSymbolTypesExceptExplicitlyListed,
+        Blacklist,
+        ByAccounts,
+        ByTypes,
+        Contains,
+        Exclusion,
+        Narrow,
+        SymbolType,
+        SymbolTypes,
+        Whitelist,
     }
     public delegate void ViewControllerDependencyDelegate(ViewController parentController, ViewController dependentController);
     public delegate void ViewControllerEventHandler(ViewController viewController, EventArgs e);
@@ -789,6 +867,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.TableFilterC
     {
         IF = 0,
         OR = 1,
+        Entry,
+        If,
     }
 }
 namespace TradingPlatform.PresentationLayer.Renderers
@@ -798,6 +878,7 @@ namespace TradingPlatform.PresentationLayer.Renderers
         ChartsThread = 0,
         SeparateThreadIfAvailable = 1,
         LowPriority = 2,
+        MainThread,
     }
     public interface IDrawable
     {
@@ -891,6 +972,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         AxisY = 2,
         AxisOverlayY = 4,
         AllAxis = 7,
+        Left,
+        None,
+        OverlayY,
+        Top,
+        X,
+        Y,
     }
     public enum ButtonGroupLocation
     {
@@ -918,6 +1005,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Relative = 1,
         [Description("Logawelteno")]
         Log = 2,
+        Default,
+        Logawelteno,
+        Regular,
+        SeperateAttributesDataTypeLog,
     }
     public enum ChartCashItemSeriesDataTypeBasisType
     {
@@ -937,6 +1028,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         AllCharts = 2,
         AllChartWithSameSymbolScroll = 3,
         AllChartsScroll = 4,
+        AllOpenedCharts,
+        ChartWindows,
+        None,
+        SameSymbolCharts,
     }
     [System.Reflection.Obfuscation(ApplyToMembers=true, Exclude=true)]
     public enum ChartDrawingType
@@ -975,12 +1070,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         BarHL = 16,
         [Description("High Low")]
         HL = 17,
+        None,
     }
     public enum ChartEventTradingRendererStrikesAvailabilityState
     {
         Loading = 0,
         Available = 1,
         NotAvailable = 2,
+        Availale,
+        Unavailable,
+        Waiting,
     }
     public enum ChartHistoryRangeMode
     {
@@ -1014,6 +1113,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         Percentage = 0,
         Bars = 1,
+        Percents,
     }
     public enum ChartMouseScrollActionType
     {

@@ -143,9 +143,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom
                 CustomHotkeysType.ApplyAggregation =>
                     new ApplyAggregationCustomHotkey(new ApplyAggregationCustomHotkeyInformation(nativeKey, nativeModifier,
                         hotkeyName, hotkeyId)),
+#if AREA_CHART // the drawing tools (chart area) are not in the build yet
                 CustomHotkeysType.ApplyDrawingTool =>
                     new ApplyDrawingToolCustomHotkey(new ApplyDrawingToolCustomHotkeyInformation(nativeKey, nativeModifier,
                         hotkeyName, hotkeyId)),
+#endif
                 CustomHotkeysType.SwitchWorkspace =>
                     new SwitchWorkspaceCustomHotkey(new SwitchWorkspaceCustomHotkeyInformation(nativeKey, nativeModifier,
                         hotkeyName, hotkeyId)),
@@ -180,6 +182,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom
             return new ApplyAggregationCustomHotkey(new ApplyAggregationCustomHotkeyInformation(aggregation, nativeKey, nativeModifier,
                 hotkeyName, hotkeyId));
         }
+#if AREA_CHART
         public static ApplyDrawingToolCustomHotkey CreateDrawingToolHotkey(
             Chart.DrawingType toolType,
             IList<TradingPlatform.BusinessLayer.SettingItem> settings,
@@ -191,6 +194,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom
             return new ApplyDrawingToolCustomHotkey(new ApplyDrawingToolCustomHotkeyInformation(toolType, settings,
                 nativeKey, nativeModifier, hotkeyName, hotkeyId));
         }
+#endif
 
         private static string CreateCustomHotkeyId()
         {

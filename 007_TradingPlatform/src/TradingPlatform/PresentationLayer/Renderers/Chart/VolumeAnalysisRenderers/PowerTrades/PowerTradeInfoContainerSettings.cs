@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Drawing;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades
 {
     /// <summary>
