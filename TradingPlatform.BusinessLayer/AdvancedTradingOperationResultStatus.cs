@@ -4,4 +4,5 @@ public enum AdvancedTradingOperationResultStatus
 {
     Success,
     Error,
+    Cancelled,
 }

@@ -5,7 +5,7 @@ namespace TradingPlatform.BusinessLayer;
 /// quantity. One order is modified; several are cancelled and replaced by one at the price of the first (or, with an
 /// initial bracket given, at that bracket's distance from the position's open price). The value is the order's id.
 /// </summary>
-public sealed class AdvancedTradingOperations
+public sealed partial class AdvancedTradingOperations
 {
     public AdvancedTradingOperationResult AdjustStopLoss(Position position, IList<Order> orders, SlTpHolder initialStop = null, string sendingSource = null)
         => Adjust(position, orders, initialStop, sendingSource, CloseOrderType.StopLoss);

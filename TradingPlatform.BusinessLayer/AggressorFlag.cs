@@ -9,4 +9,6 @@ public enum AggressorFlag
     None,
     NonQuoted,
     Unknown,
+    BuyAgressorFlag = Buy,
+    SellAgressorFlag = Sell,
 }

@@ -9,4 +9,6 @@ public enum AvailableDerivatives
     Never = NotPresent,
     Enabled = Present,
     Options = Present,
+    All = Present,
+    No = NotPresent,
 }

@@ -5,4 +5,7 @@ public enum BusinessObjectState
 {
     Real,
     Fake,
+    Deleted,
+    Fully,
+    Fine = Real,
 }

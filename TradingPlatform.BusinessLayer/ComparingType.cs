@@ -11,4 +11,11 @@ public enum ComparingType
     DateTime,
     Bool,
     Int = Integer,
+    Null,
+
+    DOUBLE = Double,
+    STRING = String,
+    DATETIME = DateTime,
+    Decimal = 100,
+    INTEGER = Integer,
 }

@@ -8,6 +8,7 @@ public enum ConnectionDependencyBehavior
     Total,
     /// <summary>Depends on the listed connections.</summary>
     NonNull,
+    SpecifiedConnections = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

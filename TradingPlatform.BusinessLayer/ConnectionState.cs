@@ -17,4 +17,5 @@ public enum ConnectionState
     // how a connect attempt ended (ConnectionResult.State): vendors name success Success or Connected
     Success = Connected,
     Cancelled = 8,
+    Error,
 }

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-public class ConnectionStateChangedEventArgs : EventArgs
+public partial class ConnectionStateChangedEventArgs : EventArgs
 {
     public Connection Connection { get; }
     public ConnectionState OldState { get; }

@@ -6,4 +6,6 @@ public enum ConnectionType
     Broker,
     Simulation,
     LocalActiveBroker,
+    Paper,
+    Demo,
 }

@@ -6,4 +6,5 @@ public enum DealTicketType
     Info,
     Refuse,
     Warning,
+    Alert,
 }

@@ -5,4 +5,6 @@ public enum DeltaCalculationType
 {
     AggressorFlag,
     TickDirection,
+    /// <summary>Delta from the volume of each side.</summary>
+    Volume = 100,
 }

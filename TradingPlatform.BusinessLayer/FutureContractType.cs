@@ -5,4 +5,7 @@ public enum FutureContractType
 {
     Definite,
     Continuous,
+    Individual = Definite,
+    /// <summary>A contract without expiry.</summary>
+    Perpetual = 100,
 }

@@ -1,8 +1,8 @@
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>A named, ordered group settings are shown in.</summary>
+/// <summary>A titled, ordered group settings are shown in (a block or a tab).</summary>
 public interface ISettingsGroup
 {
-    string Name { get; }
+    string Text { get; }
     int SortIndex { get; }
 }

@@ -10,4 +10,8 @@ public enum LineStyle
     Histogram,
     Points,
     Columns,
+    Custom1,
+    Custom2,
+    Custom3,
+    Dotted = Dot,
 }

@@ -7,6 +7,9 @@ public class NativeKeyEventArgs : EventArgs
     public NativeModifierKeys Modifiers { get; }
     public bool Handled { get; set; }
 
+    /// <summary>Whether the key is held down and this is its repeat.</summary>
+    public bool IsRepeated { get; set; }
+
     public NativeKeyEventArgs(NativeKey key, NativeModifierKeys modifiers = NativeModifierKeys.None)
     {
         this.Key = key;

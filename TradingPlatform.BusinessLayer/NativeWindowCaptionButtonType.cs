@@ -8,4 +8,5 @@ public enum NativeWindowCaptionButtonType
     Maximize,
     Minimize,
     Action,
+    Fullscreen,
 }

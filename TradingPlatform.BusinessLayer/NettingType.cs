@@ -7,4 +7,9 @@ public enum NettingType
     OnePosition,
     MultiPosition,
     OmniMulti,
+    Position = OnePosition,
+    OneWay = OnePosition,
+    Hedge = MultiPosition,
+    /// <summary>The positions are not netted by a rule of the exchange (the user chooses).</summary>
+    Manual = 100,
 }

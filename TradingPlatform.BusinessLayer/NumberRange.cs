@@ -7,6 +7,9 @@ public class NumberRange<T> : IEquatable<NumberRange<T>> where T : struct, IComp
     public T To { get; set; }
     public bool Enabled { get; set; } = true;
 
+    /// <summary>Whether the editor shows a check box that switches the range on and off.</summary>
+    public bool WithCheckBox { get; set; }
+
     public NumberRange()
     { }
 
@@ -24,6 +27,7 @@ public class NumberRange<T> : IEquatable<NumberRange<T>> where T : struct, IComp
         this.From = other.From;
         this.To = other.To;
         this.Enabled = other.Enabled;
+        this.WithCheckBox = other.WithCheckBox;
     }
 
     /// <summary>True where the range is off or holds the value.</summary>

@@ -11,4 +11,5 @@ public enum OrderStatus
     Inactive,
     Unspecified,
     Rejected = Refused,
+    None = Unspecified,
 }

@@ -6,4 +6,7 @@ public enum OrderTypeUsage
     Order,
     Position,
     All,
+
+    /// <summary>Used only to close a position (e.g. a stop loss or take profit).</summary>
+    CloseOrder = 100,
 }

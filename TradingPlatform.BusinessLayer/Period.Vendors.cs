@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-public readonly partial struct Period : IComparable<Period>
+public partial struct Period : IComparable<Period>
 {
     public static Period MIN2 => new(BasePeriod.Minute, 2);
     public static Period MIN3 => new(BasePeriod.Minute, 3);

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The length of a history's bars: a number of base periods (ticks, seconds, minutes...).</summary>
-public readonly partial struct Period : IEquatable<Period>
+public partial struct Period : IEquatable<Period>
 {
     public BasePeriod BasePeriod { get; }
     public int PeriodMultiplier { get; }

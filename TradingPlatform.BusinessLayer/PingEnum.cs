@@ -7,4 +7,6 @@ public enum PingEnum
     ConnectionFailed,
     Success = Connected,
     OK = Connected,
+    /// <summary>The server answers, but its service is down.</summary>
+    OutOfService = 100,
 }

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// Answers whether a trading rule allows something: the rule of that name that the vendor of the symbol's (or account's)
 /// connection set, for the account or for the whole connection. A rule the vendor didn't set allows.
 /// </summary>
-public sealed class RulesManager
+public sealed partial class RulesManager
 {
     public RuleCheckResult IsAllowed(string ruleName, Symbol symbol) => this.IsAllowed(ruleName, null, symbol);
 

@@ -3,7 +3,7 @@ using System.Drawing;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A colour setting; it may carry a check box (WithCheckBox) whose state is Checked.</summary>
-public class SettingItemColor : SettingItem
+public partial class SettingItemColor : SettingItem
 {
     private Color value;
 

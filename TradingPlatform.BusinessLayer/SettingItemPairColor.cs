@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A setting whose value is a PairColor.</summary>
-public class SettingItemPairColor : SettingItem
+public partial class SettingItemPairColor : SettingItem
 {
     private PairColor value;
 

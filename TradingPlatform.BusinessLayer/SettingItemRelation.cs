@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// A dependency of one setting on others: the parents' names (with the values that matter) and the delegate that
 /// updates the dependent setting when a parent's value is known or changes.
 /// </summary>
-public class SettingItemRelation
+public partial class SettingItemRelation
 {
     public Dictionary<string, IEnumerable<object>> Dependencies { get; }
 

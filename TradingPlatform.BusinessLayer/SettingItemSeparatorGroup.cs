@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A titled block that settings are shown in; Key tells blocks of equal title apart.</summary>
-public class SettingItemSeparatorGroup
+public partial class SettingItemSeparatorGroup
 {
     public string Text { get; set; }
     public int SortIndex { get; set; }

@@ -6,4 +6,6 @@ public enum SettingItemValueChangingBehavior
     WithConfirmation,
     OnLostFocus,
     Immediately,
+    Hide,
+    Immediate = Immediately,
 }

@@ -5,4 +5,5 @@ public enum SettingItemValueChangingReason
 {
     Populating,
     UserInput,
+    Gui = UserInput,
 }

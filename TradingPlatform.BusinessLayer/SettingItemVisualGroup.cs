@@ -1,18 +1,84 @@
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>A tab of a settings screen that settings are shown on; groups of equal name are one tab.</summary>
+/// <summary>
+/// A tab of a settings screen that settings are shown on (inside a parent tab, where it has one), with up to two action
+/// buttons (e.g. add, duplicate) and how it opens.
+/// </summary>
 public class SettingItemVisualGroup : ISettingsGroup
 {
-    public string Name { get; set; }
+    public string Text { get; set; }
     public int SortIndex { get; set; }
+    public SettingItemVisualGroup Parent { get; set; }
 
-    public SettingItemVisualGroup(string name, int sortIndex = 0)
+    public GroupActionInfo FirstActionInfo { get; set; }
+    public GroupActionInfo SecondActionInfo { get; set; }
+    public SettingsGroupCollapseBehaviour CollapseBehaviour { get; set; }
+
+    public SettingItemVisualGroup(string text, int sortIndex = 0, SettingItemVisualGroup parent = null)
     {
-        this.Name = name;
+        this.Text = text;
         this.SortIndex = sortIndex;
+        this.Parent = parent;
     }
 
-    public override bool Equals(object obj) => obj is SettingItemVisualGroup other && other.Name == this.Name;
-    public override int GetHashCode() => this.Name?.GetHashCode() ?? 0;
-    public override string ToString() => this.Name;
+    public override bool Equals(object obj) => obj is SettingItemVisualGroup other && other.Text == this.Text && Equals(other.Parent, this.Parent);
+    public override int GetHashCode() => HashCode.Combine(this.Text, this.Parent);
+    public override string ToString() => this.Text;
+}
+
+/// <summary>How a settings tab opens and closes.</summary>
+public enum SettingsGroupCollapseBehaviour
+{
+    Default,
+    AlwaysExpanded,
+    AlwaysCollapsed,
+}
+
+/// <summary>How a tab's action applies the user's edits: to the tab only, or copied to its items too.</summary>
+public enum ManualChangesApplyingType
+{
+    None,
+    MirrorToItems,
+    MirrorToParents,
+}
+
+/// <summary>The icon of a settings tab's action button.</summary>
+public enum IconType
+{
+    None,
+    Add,
+    Copy,
+    Document,
+    Remove,
+}
+
+/// <summary>An action button of a settings tab: what it runs (given the action info itself), its tooltip, icon and tag.</summary>
+public class GroupActionInfo
+{
+    public Action<object> Action { get; }
+    public string Tooltip { get; set; }
+    public string Icon { get; set; }
+    public IconType IconType { get; set; }
+    public object Tag { get; set; }
+
+    /// <summary>Who the action belongs to (e.g. the plugin's id), so a screen routes it back.</summary>
+    public string Marker { get; set; }
+
+    /// <summary>Whether the user confirms the action first, with this text.</summary>
+    public bool NeedActionConfirmation { get; set; }
+    public string ConfirmationText { get; set; }
+    public ManualChangesApplyingType ManualChangesApplyingType { get; set; }
+
+    public GroupActionInfo(Action<object> action)
+    {
+        this.Action = action;
+    }
+
+    /// <summary>An action that answers with a text (e.g. the id of what it made).</summary>
+    public GroupActionInfo(Func<object, string> action)
+    {
+        this.Action = arg => action(arg);
+    }
+
+    public void Execute() => this.Action?.Invoke(this);
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A list of settings read by name (inner groups included).</summary>
-public class SettingsHolder
+public partial class SettingsHolder
 {
     private readonly IList<SettingItem> settings;
 

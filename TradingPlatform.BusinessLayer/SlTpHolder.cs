@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// A stop-loss or take-profit attached to an order: its price (or offset in ticks from the order's price), whether it
 /// trails, and the quantity it closes (NaN: the order's whole quantity).
 /// </summary>
-public class SlTpHolder
+public partial class SlTpHolder
 {
     public CloseOrderType Type { get; set; }
     public double Price { get; set; }

@@ -87,6 +87,7 @@ public partial class Symbol
         this.LotStep = message.LotStep;
         this.HistoryType = message.HistoryType;
         this.TickSize = message.TickSize;
+        this.VariableTickList = message.VariableTickList;
         if (message.ProductAssetId != null)
             this.Product = this.Connection?.BusinessObjects.GetOrCreateAsset(message.ProductAssetId) ?? new Asset(message.ProductAssetId);
         if (message.QuotingCurrencyAssetID != null)

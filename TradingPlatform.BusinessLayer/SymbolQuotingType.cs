@@ -6,4 +6,6 @@ public enum SymbolQuotingType
     LotSize,
     Money,
     Fixed,
+    /// <summary>Quantities are in the product asset, prices in the quoting asset.</summary>
+    Quote = 100,
 }

@@ -19,4 +19,11 @@ public enum SymbolType
     Spot,
     Warrants,
     Other,
+
+    // other names callers use
+    Future = Futures,
+    Option = Options,
+    Index = Indexes,
+    Stock = Equities,
+    CryptoFuture = 100,
 }

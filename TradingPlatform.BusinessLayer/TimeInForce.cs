@@ -9,4 +9,8 @@ public enum TimeInForce
     FOK,
     GTD,
     Default,
+
+    GoodTillCancel = GTC,
+    ImmediateOrCancel = IOC,
+    FillOrKill = FOK,
 }

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A time zone the platform shows times in: its kind and the system zone behind it.</summary>
 [ProtoContract]
-public class TimeZone
+public partial class TimeZone
 {
     [ProtoMember(1)]
     public TimeZoneType TimeZoneType { get; set; }

@@ -5,4 +5,5 @@ public enum TradingOperationStatus
 {
     Success,
     NotAllowed,
+    Allowed = Success,
 }

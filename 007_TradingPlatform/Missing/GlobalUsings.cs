@@ -10,3 +10,5 @@ global using TradingPlatform.BusinessLayer;
 global using TradingPlatform.BusinessLayer.DataBinding;
 global using TradingPlatform.BusinessLayer.Serialization;
 global using TradingPlatform.PresentationLayer.Plugins.OrderEntry;
+global using TradingPlatform.BusinessLayer.Utils;
+global using TimeZone = TradingPlatform.BusinessLayer.TimeZone;

@@ -14,12 +14,9 @@ using BybitV5API.API;
 using BybitV5API.API.Models;
 using BybitV5API.Market;
 using BybitV5API.Utils;
-using BybitV5Vendor.Enums;
-using BybitV5Vendor.Extensions;
+using BybitV5Vendor;
 using BybitV5Vendor.Internal;
-using BybitV5Vendor.Vendor.Models;
-using Quantower.API.Client.Market.Hubs;
-using Quantower.API.Client.Models;
+using HistoryGateway.Client.Models;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
@@ -33,7 +30,7 @@ internal class BybitV5VendorServiceImpl : Vendor
 {
     private readonly BybitMarketClient _client;
     private readonly ExternalMarketDataVendor _externalMarketDataVendor;
-    protected readonly BybitSymbolManager SymbolManager;
+    protected readonly BybitSymbolStorage SymbolManager;
     private readonly string _vendorName;
     protected readonly ActionRepeater ActionRepeater;
     private Dictionary<string, long> _tradeLastTicks;
@@ -47,7 +44,7 @@ internal class BybitV5VendorServiceImpl : Vendor
         _client = client;
         _externalMarketDataVendor = externalMarketDataVendor;
         _vendorName = vendorName;
-        SymbolManager = new BybitSymbolManager();
+        SymbolManager = new BybitSymbolStorage();
         ActionRepeater = new ActionRepeater();
         _tradeLastTicks = new();
         _tradesBuffer = new();
@@ -67,7 +64,7 @@ internal class BybitV5VendorServiceImpl : Vendor
                 return ConnectionResult.CreateFail(message);
 
             foreach (var symbol in spotSymbols)
-                SymbolManager.AddSymbol(symbol);
+                SymbolManager.Add(symbol);
         }
 
         if (ClientSettings.UseLinear)
@@ -79,11 +76,11 @@ internal class BybitV5VendorServiceImpl : Vendor
                 return ConnectionResult.CreateFail(message);
             foreach (var symbol in linearSymbols)
             {
-                SymbolManager.AddSymbol(symbol);
+                SymbolManager.Add(symbol);
                 // A spot index symbol is registered next to each linear or inverse contract that
                 // has one, so subscribing to Last on it is routed to the index price stream.
                 if (symbol.HasSpotIndexSymbol)
-                    SymbolManager.AddSymbol(new BybitIndexSymbol(symbol));
+                    SymbolManager.Add(new BybitIndexSymbol(symbol));
             }
         }
 
@@ -96,9 +93,9 @@ internal class BybitV5VendorServiceImpl : Vendor
                 return ConnectionResult.CreateFail(message);
             foreach (var symbol in inverseSymbols)
             {
-                SymbolManager.AddSymbol(symbol);
+                SymbolManager.Add(symbol);
                 if (symbol.HasSpotIndexSymbol)
-                    SymbolManager.AddSymbol(new BybitIndexSymbol(symbol));
+                    SymbolManager.Add(new BybitIndexSymbol(symbol));
             }
         }
 
@@ -107,9 +104,9 @@ internal class BybitV5VendorServiceImpl : Vendor
             // Every base coin shares one error variable passed by ref, and loading stops at the
             // first coin that reports an error.
             string error = null!;
-            foreach (var baseCoin in BybitConstants.BaseCoins)
+            foreach (var baseCoin in BybitV5API.API.REST.BybitConstants.BaseCoins)
             {
-                var optionSymbols = _client.GetStrikes(baseCoin, cancellationToken, ref error);
+                var optionSymbols = _client.GetStrikes(baseCoin, cancellationToken, out error);
                 if (cancellationToken.IsCancellationRequested)
                     return ConnectionResult.CreateCancelled(Strings.OperationCancelled);
                 if (!string.IsNullOrEmpty(error))
@@ -121,7 +118,7 @@ internal class BybitV5VendorServiceImpl : Vendor
                     // underlier id, one is made from the linear perpetual with the same base and
                     // quote coin and registered under that id, so later options reuse it. Options
                     // for which neither is found are dropped.
-                    if (!SymbolManager.IndexSymbols.TryGetValue(optionSymbol.UnderlierBybitId, out var underlierSymbol))
+                    if (!SymbolManager.IndexSymbols.TryGetByBybitId(optionSymbol.UnderlierBybitId, out var underlierSymbol))
                     {
                         if (SymbolManager.FutureSymbols.FirstOrDefault(futureSymbol => futureSymbol.ContractType == BybitContractType.LinearPerpetual
                             && futureSymbol.BaseCoin == optionSymbol.BaseCoin
@@ -132,14 +129,14 @@ internal class BybitV5VendorServiceImpl : Vendor
                                 Symbol = optionSymbol.UnderlierBybitId
                             };
                             underlierSymbol = optionUnderlierIndexSymbol;
-                            SymbolManager.AddSymbol(optionUnderlierIndexSymbol);
+                            SymbolManager.Add(optionUnderlierIndexSymbol);
                         }
                     }
 
                     if (underlierSymbol is not null)
                     {
                         optionSymbol.Underlier = underlierSymbol;
-                        SymbolManager.AddSymbol(optionSymbol);
+                        SymbolManager.Add(optionSymbol);
                     }
                 }
             }
@@ -156,7 +153,7 @@ internal class BybitV5VendorServiceImpl : Vendor
         // A failure of the external data service does not fail the connection. It is only shown as
         // a refused deal ticket, and candle statistics requests from Bybit feeds go to it.
         var vendorConnectionResult = _externalMarketDataVendor.Connect(connectRequestParameters, static symbol =>
-            symbol.FeedName.StartsWith(Strings.BybitFeedName), TA_RequestedDataTypes.RequestedCandles);
+            symbol.FeedName.StartsWith(Strings.BybitFeedName), QClientProvidedData.Candles);
         if (vendorConnectionResult.State != ConnectionState.Connected)
             PushMessage(MessageDealTicket.CreateRefuseDealTicket(vendorConnectionResult.Message));
 
@@ -258,7 +255,7 @@ internal class BybitV5VendorServiceImpl : Vendor
         }
         return new()
         {
-            SymbolTypes = symbolTypes.ToArray()
+            SymbolTypes = symbolTypes.ToList()
         };
     }
 
@@ -313,7 +310,7 @@ internal class BybitV5VendorServiceImpl : Vendor
     public override IList<MessageSymbolInfo> GetFutureContracts(GetFutureContractsRequestParameters requestParameters)
     {
         List<MessageSymbolInfo> symbolInfos = [];
-        foreach (var symbol in SymbolManager.GetFutureSymbols(requestParameters.Root))
+        foreach (var symbol in SymbolManager.GetFutures(requestParameters.Root))
         {
             if (TryConvertSymbolToMessageSymbol(symbol, out var messageSymbol))
                 symbolInfos.Add(messageSymbol);
@@ -325,7 +322,7 @@ internal class BybitV5VendorServiceImpl : Vendor
     public override IList<MessageSymbolInfo> SearchSymbols(SearchSymbolsRequestParameters requestParameters)
     {
         List<MessageSymbolInfo> symbolInfos = [];
-        foreach (var symbol in SymbolManager.GetSymbols(requestParameters.FilterName, requestParameters.SymbolTypes))
+        foreach (var symbol in SymbolManager.FindSymbols(requestParameters.FilterName, requestParameters.SymbolTypes))
         {
             if (TryConvertSymbolToMessageSymbol(symbol, out var messageSymbol))
                 symbolInfos.Add(messageSymbol);
@@ -372,7 +369,7 @@ internal class BybitV5VendorServiceImpl : Vendor
 
     public override MessageSymbol GetNonFixedSymbol(GetSymbolRequestParameters requestParameters)
     {
-        if (SymbolManager.TryGet(requestParameters.SymbolId, out var symbol) && TryConvertSymbolToMessageSymbol(symbol, out var messageSymbol))
+        if (SymbolManager.TryGetSymbol(requestParameters.SymbolId, out var symbol) && TryConvertSymbolToMessageSymbol(symbol, out var messageSymbol))
             return messageSymbol;
         else
             return base.GetNonFixedSymbol(requestParameters);
@@ -385,7 +382,7 @@ internal class BybitV5VendorServiceImpl : Vendor
 
     public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
     {
-        if (!SymbolManager.TryGet(parameters.SymbolId, out var symbol))
+        if (!SymbolManager.TryGetSymbol(parameters.SymbolId, out var symbol))
             return;
 
         switch (parameters.SubscribeType)
@@ -405,7 +402,7 @@ internal class BybitV5VendorServiceImpl : Vendor
                 // pass the BybitIndexSymbol test.
                 if (symbol is BybitOptionUnderlierIndexSymbol optionUnderlierPrice)
                 {
-                    if (SymbolManager.TryGet(optionUnderlierPrice, out var optionSymbol))
+                    if (SymbolManager.TryGetOptionSymbol(optionUnderlierPrice, out var optionSymbol))
                         _client.SubscribeOptionUnderlierPrice(optionSymbol, parameters.CancellationToken);
                 }
                 else if (symbol is BybitIndexSymbol indexSymbol)
@@ -428,7 +425,7 @@ internal class BybitV5VendorServiceImpl : Vendor
 
     public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
     {
-        if (!SymbolManager.TryGet(parameters.SymbolId, out var symbol))
+        if (!SymbolManager.TryGetSymbol(parameters.SymbolId, out var symbol))
             return;
 
         switch (parameters.SubscribeType)
@@ -444,7 +441,7 @@ internal class BybitV5VendorServiceImpl : Vendor
             case SubscribeQuoteType.Last:
                 if (symbol is BybitOptionUnderlierIndexSymbol optionUnderlierPrice)
                 {
-                    if (SymbolManager.TryGet(optionUnderlierPrice, out var optionSymbol))
+                    if (SymbolManager.TryGetOptionSymbol(optionUnderlierPrice, out var optionSymbol))
                         _client.UnsubscribeOptionUnderlierPrice(optionSymbol, parameters.CancellationToken);
                 }
                 else if (symbol is BybitIndexSymbol indexSymbol)
@@ -474,7 +471,7 @@ internal class BybitV5VendorServiceImpl : Vendor
         return new()
         {
             AllowedAggregations = aggregations.ToArray(),
-            AllowedPeriodsHistoryAggregationTime = BybitConstants.SupportedPeriods
+            AllowedPeriodsHistoryAggregationTime = BybitV5Definitions.SupportedPeriods
                 .Select(static p => p.Key)
                 .ToArray(),
             AllowedHistoryTypesHistoryAggregationTime = [HistoryType.Last, HistoryType.Mark],
@@ -489,7 +486,7 @@ internal class BybitV5VendorServiceImpl : Vendor
 
     public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters)
     {
-        if (!SymbolManager.TryGet(requestParameters.SymbolId, out var symbol))
+        if (!SymbolManager.TryGetSymbol(requestParameters.SymbolId, out var symbol))
             return new List<IHistoryItem>();
 
         switch (requestParameters.Aggregation)
@@ -513,7 +510,7 @@ internal class BybitV5VendorServiceImpl : Vendor
                 if (requestParameters.Symbol.SymbolType == SymbolType.Stock && aggregationTime.HistoryType == HistoryType.Mark)
                     return new List<IHistoryItem>();
 
-                var period = aggregationTime.Period.GetAsBybitPeriod();
+                var period = aggregationTime.Period.ToBybitCandlePeriod();
                 string error;
                 BybitCandle[] candles;
 
@@ -544,11 +541,11 @@ internal class BybitV5VendorServiceImpl : Vendor
                 // it, and the bar period maps to an open-interest period. An error here is
                 // reported but does not drop the candles.
                 if (_client.Settings.LoadOpenInterest
-                    && BybitConstants.SupportedCategoriesWithOpenInterest.Contains(symbol.Category)
-                    && aggregationTime.Period.TryGetAsBybitOpenInterestPeriod(out var oiPeriod))
+                    && BybitV5Definitions.SupportedCategoriesWithOpenInterest.Contains(symbol.Category)
+                    && aggregationTime.Period.TryGetBybitOpenInterestPeriod(out var oiPeriod))
                 {
                     var openInterestItems = _client.GetOpenInterest(symbol, requestParameters.FromTime, requestParameters.ToTime,
-                        oiPeriod, requestParameters.CancellationToken, ref error);
+                        oiPeriod, requestParameters.CancellationToken, out error);
                     if (!string.IsNullOrEmpty(error))
                     {
                         PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
@@ -595,7 +592,7 @@ internal class BybitV5VendorServiceImpl : Vendor
             case HistoryAggregationTimeStatistics:
             case HistoryAggregationVolumeProfile:
 
-                return _externalMarketDataVendor.LoadHistory(requestParameters);
+                return _externalMarketDataVendor.LoadHistory(requestParameters, null);
         }
 
         return new List<IHistoryItem>();
@@ -624,7 +621,7 @@ internal class BybitV5VendorServiceImpl : Vendor
             requestParameters.Interval = intervalStored;
         }
 
-        if (!SymbolManager.TryGet(requestParameters.SymbolId, out var symbol))
+        if (!SymbolManager.TryGetSymbol(requestParameters.SymbolId, out var symbol))
             return historyItems;
 
         var tradesHistory = _client.GetTradesHistory(symbol, requestParameters.CancellationToken, out string error);
@@ -653,7 +650,7 @@ internal class BybitV5VendorServiceImpl : Vendor
             {
                 Price = trade.Price,
                 Volume = trade.Size,
-                AggressorFlag = trade.Side.GetAsTradingPlatformTradeAggressor(),
+                AggressorFlag = trade.Side.ToAggressorFlag(),
                 TicksLeft = lastTicks
             });
 
@@ -713,7 +710,7 @@ internal class BybitV5VendorServiceImpl : Vendor
         _tradeLastTicks[symbol.TerminalSymbolId] = ticks;
         var last = new Last(symbol.TerminalSymbolId, trade.Price, trade.Size, new DateTime(ticks, DateTimeKind.Utc))
         {
-            AggressorFlag = trade.Side.GetAsTradingPlatformTradeAggressor(),
+            AggressorFlag = trade.Side.ToAggressorFlag(),
             TradeId = trade.TradeId
         };
 
@@ -869,7 +866,7 @@ internal class BybitV5VendorServiceImpl : Vendor
             Name = input.SymbolName,
             QuotingType = SymbolQuotingType.Quote,
             HistoryType = HistoryType.Last,
-            SymbolType = input.Type.GetAsTradingPlatformSymbolType(),
+            SymbolType = input.Type.ToSymbolType(),
             Description = input.Description,
             DeltaCalculationType = DeltaCalculationType.Volume,
             LotSize = 1,
@@ -918,7 +915,7 @@ internal class BybitV5VendorServiceImpl : Vendor
         ];
 
 
-        if (input.Type == BybitSymbolType.LinearPerpetual)
+        if (input.Type == BybitSymbolType.Perpetual)
         {
             messageSymbol.Root = input.BaseCoin;
             messageSymbol.FutureContractType = FutureContractType.Perpetual;
@@ -936,7 +933,7 @@ internal class BybitV5VendorServiceImpl : Vendor
                 messageSymbol.UnderlierId = optionSymbol.Underlier.TerminalSymbolId;
                 messageSymbol.OptionSerieId = new StringBuilder(messageSymbol.UnderlierId).Append(' ').Append(optionSymbol.DeliveryDateTime).ToString();
                 if (optionSymbol.OptionsType is not null)
-                    messageSymbol.OptionType = optionSymbol.OptionsType.Value.GetAsTradingPlatformOptionType();
+                    messageSymbol.OptionType = optionSymbol.OptionsType.Value.ToOptionType();
                 if (optionSymbol.StrikePrice is not null)
                     messageSymbol.StrikePrice = optionSymbol.StrikePrice.Value;
             }

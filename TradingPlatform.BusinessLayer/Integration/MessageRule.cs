@@ -9,7 +9,7 @@ public partial class MessageRule : Message
     [ProtoMember(1)]
     public string Name { get; set; }
     /// <summary>The rule's value (a flag, a number or a text); it travels as text.</summary>
-    public object Value { get; set; }
+    public virtual object Value { get; set; }
     [ProtoMember(2)]
     private string ValueText
     {

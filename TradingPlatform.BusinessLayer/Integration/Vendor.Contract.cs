@@ -53,7 +53,8 @@ public abstract partial class Vendor
     /// </summary>
     public static ConnectionInfo CreateDefaultConnectionInfo(Assembly type, string id, string name, string description,
         string groupName = null, bool allowCreateCustomConnections = false, ConnectionState state = ConnectionState.Disconnected,
-        IList<SettingItem> settings = null, IList<ConnectionInfoLink> links = null, string docsUrl = null)
+        IList<SettingItem> settings = null, IList<ConnectionInfoLink> links = null, string docsUrl = null,
+        bool autoConnect = false)
         => new()
         {
             Name = id,
@@ -66,7 +67,8 @@ public abstract partial class Vendor
             Settings = settings,
             Links = links ?? new List<ConnectionInfoLink>(),
             DocsUrl = docsUrl,
-            VendorAssembly = type
+            VendorAssembly = type,
+            AutoConnect = autoConnect
         };
 
     /// <summary>

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.LocalOrders;
 
 /// <summary>The local orders of the program: added, changed and removed ones are announced by Updated.</summary>
-public sealed class LocalOrdersManager
+public sealed partial class LocalOrdersManager
 {
     private readonly Dictionary<string, LocalOrder> orders = new();
 

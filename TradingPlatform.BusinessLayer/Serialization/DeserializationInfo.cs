@@ -7,6 +7,9 @@ public class DeserializationInfo
 {
     public Func<XElement, IXElementSerialization> Factory { get; }
 
+    /// <summary>The program version the XML was saved by (null where unknown).</summary>
+    public Version Version { get; set; }
+
     public DeserializationInfo(Func<XElement, IXElementSerialization> factory = null)
     {
         this.Factory = factory ?? SettingItem.DesserrializationFabric;

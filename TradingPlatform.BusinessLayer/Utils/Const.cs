@@ -5,4 +5,21 @@ public static class Const
 {
     /// <summary>The folder the program runs from (where its parts are).</summary>
     public static string EXECUTING_FOLDER => AppContext.BaseDirectory;
+
+    // Names of the program's own folders and setting keys; their texts are not in the repository, so each is a marker
+    // made from its name.
+    public const string SETTINGS_FOR_SYMBOL = "{Const.SETTINGS_FOR_SYMBOL}";
+    public const string HOTKEYS = "{Const.HOTKEYS}";
+    public const string GENERAL_SETTINGS = "{Const.GENERAL_SETTINGS}";
+    public const string IS_FAVORITE = "{Const.IS_FAVORITE}";
+    public const string TEMPLATE_FOLDER = "{Const.TEMPLATE_FOLDER}";
+    public const string PLUGINS_FOLDER = "{Const.PLUGINS_FOLDER}";
+    public const string HUB = "{Const.HUB}";
+    public const string DEFAULT_TEMPLATE_NAME = "{Const.DEFAULT_TEMPLATE_NAME}";
+    public const string DEFAULT_ICON_16x16 = "{Const.DEFAULT_ICON_16x16}";
+    public const string CUSTOM_HOTKEYS = "{Const.CUSTOM_HOTKEYS}";
+    public const string TITLE = "{Const.TITLE}";
+    public const string TEXT = "{Const.TEXT}";
+    public const string IMAGE_PATH = "{Const.IMAGE_PATH}";
+    public const string WINDOW_POSITION_TYPE = "{Const.WINDOW_POSITION_TYPE}";
 }

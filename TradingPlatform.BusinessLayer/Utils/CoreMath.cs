@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Utils;
 
 /// <summary>The core's arithmetic of prices and quantities.</summary>
-public static class CoreMath
+public static partial class CoreMath
 {
     /// <summary>The value rounded to the nearest multiple of the increment (halves away from zero).</summary>
     public static double RoundToIncrement(this double value, double increment)

@@ -14,6 +14,7 @@ public readonly struct Interval<T> : IEquatable<Interval<T>>
     }
 
     public static Interval<T> Empty => default;
+    public static Interval<T> Default => default;
 
     public bool IsEmpty => (EqualityComparer<T>.Default.Equals(this.From, default) && EqualityComparer<T>.Default.Equals(this.To, default))
         || this.From.CompareTo(this.To) > 0;
@@ -23,6 +24,8 @@ public readonly struct Interval<T> : IEquatable<Interval<T>>
     public bool Equals(Interval<T> other) => EqualityComparer<T>.Default.Equals(this.From, other.From) && EqualityComparer<T>.Default.Equals(this.To, other.To);
     public override bool Equals(object obj) => obj is Interval<T> other && this.Equals(other);
     public override int GetHashCode() => HashCode.Combine(this.From, this.To);
+    public static bool operator ==(Interval<T> left, Interval<T> right) => left.Equals(right);
+    public static bool operator !=(Interval<T> left, Interval<T> right) => !left.Equals(right);
 
     public override string ToString() => this.IsEmpty ? "[]" : $"[{this.From} - {this.To}]";
 }

@@ -3,13 +3,14 @@
 // /v5/market/kline (candles computed from the requested range and interval), the signed
 // /v5/account/wallet-balance (the X-BAPI-SIGN header is checked against the HMAC-SHA256 of
 // timestamp + api key + recv window + query with the account's secret), and the public streams
-// /v5/public/{category}: subscribe/unsubscribe/ping operations and order-book pushes.
+// /v5/public/{category}: subscribe/unsubscribe/ping operations and order-book pushes. BybitServer.Trading.cs adds the
+// account: key information, fee rates, tickers, open orders, and the private and trade streams.
 using System.Globalization;
 using System.Text.Json.Nodes;
 
 namespace ExchangeServers;
 
-public class BybitServer : LocalServer
+public partial class BybitServer : LocalServer
 {
     private const string SUBSCRIPTIONS = "subscriptions";
 
@@ -110,26 +111,19 @@ public class BybitServer : LocalServer
                 if (!IsSigned(request, request.Query))
                     return Error(10004, "error sign!");
 
-                var accountType = q["accountType"];
-                return Ok(new JsonObject
-                {
-                    ["list"] = new JsonArray(new JsonObject
-                    {
-                        ["accountType"] = accountType,
-                        ["totalEquity"] = "1500.5",
-                        ["coin"] = new JsonArray(new JsonObject { ["coin"] = "USDT", ["walletBalance"] = "1500.5", ["equity"] = "1500.5" })
-                    })
-                });
+                return Ok(WalletBalance(q["accountType"]));
             }
         }
 
-        return new HttpResponseData(404, "{}");
+        return OnAccountHttp(request) ?? new HttpResponseData(404, "{}");
     }
 
     protected override void OnMessage(WebSocketSession session, string text)
     {
         var message = JsonNode.Parse(text)!.AsObject();
         var op = (string)message["op"];
+        if (session.Path is PRIVATE_PATH or TRADE_PATH && OnAccountMessage(session, op, message))
+            return;
         var args = message["args"]?.AsArray().Select(a => a?.ToString()).ToArray() ?? [];
 
         switch (op)

@@ -16,8 +16,8 @@ public class ZalteVik : Vendor
     public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
         => ConnectionResult.CreateFail(NotAvailableText);
 
-    public VolumeAnalysisMetadata GetVolumeAnalysisMetadata() => new();
+    public override VolumeAnalysisMetadata GetVolumeAnalysisMetadata() => new();
 
-    public VendorVolumeAnalysisByPeriodResponse LoadVolumeAnalysis(VolumeAnalysisByPeriodRequestParameters requestParameters)
+    public override VendorVolumeAnalysisByPeriodResponse LoadVolumeAnalysis(VolumeAnalysisByPeriodRequestParameters requestParameters)
         => VendorVolumeAnalysisByPeriodResponse.CreateError(NotAvailableText);
 }

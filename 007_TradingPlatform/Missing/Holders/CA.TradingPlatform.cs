@@ -18,6 +18,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
                     public const string datetime = "{CA.branch.operand.custom.datetime}";
                     public const string group = "{CA.branch.operand.custom.group}";
                     public const string integer = "{CA.branch.operand.custom.integer}";
+                    public const string @string = "{CA.branch.operand.custom.string}";
+                    public const string @double = "{CA.branch.operand.custom.double}";
                 }
                 public static class symbol
                 {

@@ -33,7 +33,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
         public const string FilterMenuPluginName = "{PluginSettingsPredefinedKeys.FilterMenuPluginName}";
         public const string FullScreenTitleSeparator = "{PluginSettingsPredefinedKeys.FullScreenTitleSeparator}";
         public const string HelpUrlPlaceholder = "{PluginSettingsPredefinedKeys.HelpUrlPlaceholder}";
-        public const string IdFormat = "{PluginSettingsPredefinedKeys.IdFormat}";
+        // A Guid format for plugin ids: its text is absent, so the Guid default form ("D") stands for it (a marker is no format).
+        public const string IdFormat = "D";
         public const string ImagesFolder = "{PluginSettingsPredefinedKeys.ImagesFolder}";
         public const string LinkingColor = "{PluginSettingsPredefinedKeys.LinkingColor}";
         public const string LinkingColor1 = "{PluginSettingsPredefinedKeys.LinkingColor1}";
@@ -65,9 +66,6 @@ namespace TradingPlatform.PresentationLayer.Plugins
         public const string WeltenoVendorName = "{PluginSettingsPredefinedKeys.WeltenoVendorName}";
         public const string WindowHeight = "{PluginSettingsPredefinedKeys.WindowHeight}";
         public const string WindowWidth = "{PluginSettingsPredefinedKeys.WindowWidth}";
-        public static class DuplicateFormat_ClonePostfix
-        {
-            public const string Length = "{PluginSettingsPredefinedKeys.DuplicateFormat_ClonePostfix.Length}";
-        }
+        public const string DuplicateFormat_ClonePostfix = "{PluginSettingsPredefinedKeys.DuplicateFormat_ClonePostfix}";
     }
 }

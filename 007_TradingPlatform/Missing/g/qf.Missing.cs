@@ -9,6 +9,18 @@ namespace g
     internal static readonly string[] th = new string[5033];
 
     /// <summary>Decodes entry index from the table data; the data is absent, so the entry's marker is returned.</summary>
+    public static string 냣낫() => "{냣낫}";
+
+    public static string 낣넑() => "{낣넑}";
+
+    public static string 냼낺() => "{냼낺}";
+
+    public static string 냄냒() => "{냄냒}";
+
+    public static string 냄넇() => "{냄넇}";
+
+    public static string 냎낤() => "{냎낤}";
+
     internal static string ti(int index, int offset, int length) => "{qf#" + index + "}";
 
     public static string PRIVATE_ACCOUNT_ACCOUNT() => "{PRIVATE_ACCOUNT_ACCOUNT}";

@@ -1764,6 +1764,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     Manually,
     Dynamic,
     Interval,
+      OnTimer = ByTimer,
   }
 
   public interface IDisposeImage
@@ -1882,7 +1883,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     void PrintContent();
   }
 
-  public interface IHtmlBindable
+  public partial interface IHtmlBindable
   {
     /// <summary>
     /// Defaults: propagation is stopped unless stopPropogation is false, and the handler gets the

@@ -23,11 +23,11 @@ class BybitV5Definitions
     /// </summary>
     internal static Map<Period, BybitV5API.API.BybitCandlePeriod> SupportedPeriods => new()
     {
-        { Period.MIN1, BybitV5API.API.BybitCandlePeriod.Minute1 },
-        { Period.MIN3, BybitV5API.API.BybitCandlePeriod.Minute3 },
-        { Period.MIN5, BybitV5API.API.BybitCandlePeriod.Minute5 },
-        { Period.MIN15, BybitV5API.API.BybitCandlePeriod.Minute15 },
-        { Period.MIN30, BybitV5API.API.BybitCandlePeriod.Minute30 },
+        { Period.MIN1, BybitV5API.API.BybitCandlePeriod.Min1 },
+        { Period.MIN3, BybitV5API.API.BybitCandlePeriod.Min3 },
+        { Period.MIN5, BybitV5API.API.BybitCandlePeriod.Min5 },
+        { Period.MIN15, BybitV5API.API.BybitCandlePeriod.Min15 },
+        { Period.MIN30, BybitV5API.API.BybitCandlePeriod.Min30 },
         { Period.HOUR1, BybitV5API.API.BybitCandlePeriod.Hour1 },
         { Period.HOUR2, BybitV5API.API.BybitCandlePeriod.Hour2 },
         { Period.HOUR4, BybitV5API.API.BybitCandlePeriod.Hour4 },
@@ -44,9 +44,9 @@ class BybitV5Definitions
     /// </summary>
     internal static Map<Period, BybitV5API.API.BybitOpenInterestPeriod> SupportedOpenInterestPeriods => new()
     {
-        { Period.MIN5, BybitV5API.API.BybitOpenInterestPeriod.Minute5 },
-        { Period.MIN15, BybitV5API.API.BybitOpenInterestPeriod.Minute15 },
-        { Period.MIN30, BybitV5API.API.BybitOpenInterestPeriod.Minute30 },
+        { Period.MIN5, BybitV5API.API.BybitOpenInterestPeriod.Min5 },
+        { Period.MIN15, BybitV5API.API.BybitOpenInterestPeriod.Min15 },
+        { Period.MIN30, BybitV5API.API.BybitOpenInterestPeriod.Min30 },
         { Period.HOUR1, BybitV5API.API.BybitOpenInterestPeriod.Hour1 },
         { Period.HOUR4, BybitV5API.API.BybitOpenInterestPeriod.Hour4 },
         { Period.DAY1, BybitV5API.API.BybitOpenInterestPeriod.Day1 },

@@ -18,11 +18,10 @@ internal static class BybitV5Extensions
         switch (s)
         {
             case BybitV5API.API.BybitSymbolType.Spot: return SymbolType.Crypto;
-            case BybitV5API.API.BybitSymbolType.Linear: return SymbolType.Future;
-            case BybitV5API.API.BybitSymbolType.Inverse: return SymbolType.CryptoFuture;
+            case BybitV5API.API.BybitSymbolType.Perpetual: return SymbolType.Future;
+            case BybitV5API.API.BybitSymbolType.Futures: return SymbolType.CryptoFuture;
             case BybitV5API.API.BybitSymbolType.Option: return SymbolType.Option;
-            case BybitV5API.API.BybitSymbolType.Spread: return SymbolType.Synthetic;
-            case BybitV5API.API.BybitSymbolType.SDEX: return SymbolType.Stock;
+            case BybitV5API.API.BybitSymbolType.Index: return SymbolType.Synthetic;
             // Unknown symbol types fall back to Crypto instead of throwing, so new exchange
             // categories still load.
             default: return SymbolType.Crypto;
@@ -110,16 +109,15 @@ internal static class BybitV5Extensions
                     {
                         BybitV5API.API.BybitStopOrderType.StopLoss or BybitV5API.API.BybitStopOrderType.TrailingStop => BybitV5Keys.StopLossMarketOrderType,
                         BybitV5API.API.BybitStopOrderType.Stop => BybitV5Keys.StopMarketOrderType,
-                        BybitV5API.API.BybitStopOrderType.Reverse => BybitV5Keys.ReverseMarketOrderType,
                         BybitV5API.API.BybitStopOrderType.TakeProfit or BybitV5API.API.BybitStopOrderType.PartialTakeProfit => BybitV5Keys.TakeProfitMarketOrderType,
-                        BybitV5API.API.BybitStopOrderType.PartialStopLoss or BybitV5API.API.BybitStopOrderType.TpslOrder => BybitV5Keys.TpslMarketOrderType,
+                        BybitV5API.API.BybitStopOrderType.PartialStopLoss or BybitV5API.API.BybitStopOrderType.SpotTpSlOrder => BybitV5Keys.TpslMarketOrderType,
                         _ => BybitV5Keys.MarketOrderType,
                     }
                     : BybitV5Keys.MarketOrderType;
             case BybitV5API.API.BybitOrderType.Limit:
                 // A limit order counts as TP/SL only for partial stop loss or TpslOrder; other
                 // stop types stay plain limit.
-                return s.StopOrderType is BybitV5API.API.BybitStopOrderType.PartialStopLoss or BybitV5API.API.BybitStopOrderType.TpslOrder
+                return s.StopOrderType is BybitV5API.API.BybitStopOrderType.PartialStopLoss or BybitV5API.API.BybitStopOrderType.SpotTpSlOrder
                     ? BybitV5Keys.TpslLimitOrderType
                     : BybitV5Keys.LimitOrderType;
         }
@@ -180,7 +178,7 @@ internal static class BybitV5Extensions
     {
         return new System.Text.StringBuilder()
            .Append(s.Coin).Append(' ')
-           .Append('(').Append(TradingPlatform.BusinessLayer.EnumExtensions.GetEnumMember(s.Category).ToLower()).Append(')')
+           .Append('(').Append(TradingPlatform.BusinessLayer.Utils.EnumExtensions.GetEnumMember(s.Category).ToLower()).Append(')')
            .ToString();
     }
 
@@ -224,24 +222,24 @@ internal static class BybitV5Extensions
     /// rising.
     /// </summary>
     public static BybitV5API.API.BybitTriggerDirection GetTriggerDirection(this OrderRequestParameters s) => s.Symbol.Last > s.TriggerPrice
-            ? BybitV5API.API.BybitTriggerDirection.Descending
-            : BybitV5API.API.BybitTriggerDirection.Ascending;
+            ? BybitV5API.API.BybitTriggerDirection.Fall
+            : BybitV5API.API.BybitTriggerDirection.Raise;
 
     /// <summary>
     /// Position index None means one-way and Buy or Sell means hedge. Null or unknown gives null.
     /// </summary>
     public static BybitV5API.API.BybitPositionMode? ToPositionMode(this BybitV5API.API.BybitPositionIdx? s) => s switch
     {
-        BybitV5API.API.BybitPositionIdx.None => BybitV5API.API.BybitPositionMode.OneWay,
-        BybitV5API.API.BybitPositionIdx.Buy or BybitV5API.API.BybitPositionIdx.Sell => BybitV5API.API.BybitPositionMode.Hedge,
+        BybitV5API.API.BybitPositionIdx.OneWay => BybitV5API.API.BybitPositionMode.OneWay,
+        BybitV5API.API.BybitPositionIdx.BuySide or BybitV5API.API.BybitPositionIdx.SellSide => BybitV5API.API.BybitPositionMode.Hedge,
         _ => null,
     };
 
     public static string GetPositionIdxName(this BybitV5API.API.BybitPositionIdx? s) => s switch
     {
-        BybitV5API.API.BybitPositionIdx.None => BybitV5Keys.OneWayPositionIdx,
-        BybitV5API.API.BybitPositionIdx.Buy => BybitV5Keys.BuyPositionIdx,
-        BybitV5API.API.BybitPositionIdx.Sell => BybitV5Keys.SellPositionIdx,
+        BybitV5API.API.BybitPositionIdx.OneWay => BybitV5Keys.OneWayPositionIdx,
+        BybitV5API.API.BybitPositionIdx.BuySide => BybitV5Keys.BuyPositionIdx,
+        BybitV5API.API.BybitPositionIdx.SellSide => BybitV5Keys.SellPositionIdx,
         _ => string.Empty,
     };
     #endregion
@@ -257,7 +255,7 @@ internal static class BybitV5Extensions
     /// True only when the account has an account type item whose value differs from the Regular
     /// description. A null account or a missing item gives false.
     /// </summary>
-    internal static bool IsNotRegularApiKeyAccount(this Account s) => s?.AdditionalInfo?.TryGetItem(BybitV5Keys.AccountTypeKey, out var t) == true && !(t as TradingPlatform.BusinessLayer.AdditionalInfoItemBasic).Value.Equals(TradingPlatform.BusinessLayer.EnumExtensions.GetDescription(BybitV5API.API.BybitApiKeyAccountType.Regular));
+    internal static bool IsNotRegularApiKeyAccount(this Account s) => s?.AdditionalInfo?.TryGetItem(BybitV5Keys.AccountTypeKey, out var t) == true && !(t as TradingPlatform.BusinessLayer.AdditionalInfoItem).Value.Equals(TradingPlatform.BusinessLayer.Utils.EnumExtensions.GetDescription(BybitV5API.API.BybitApiKeyAccountType.Regular));
 
     internal static NettingType ToNettingType(this BybitV5API.API.BybitPositionMode? s) => s switch
     {

@@ -50,7 +50,7 @@ public class BybitVendor : Vendor
 
             GetDefaultConnections = () => new List<ConnectionInfo>
             {
-                CreateDefaultConnectionInfo(typeof(BybitVendor).Assembly, Resources.VendorName, Resources.VendorName, Resources.deposite, autoConnect: true, docsUrl: new List<ConnectionInfoLink>
+                CreateDefaultConnectionInfo(typeof(BybitVendor).Assembly, Resources.VendorName, Resources.VendorName, Resources.deposite, autoConnect: true, links: new List<ConnectionInfoLink>
                 {
                     new()
                     {
@@ -94,6 +94,9 @@ public class BybitVendor : Vendor
 
 
                         new SettingItemSelectorLocalized(Resources.environment, realConnection, new List<SelectItem>{demoEnvironment, realConnection, demoConnection }){ Relation = environmentRelationLocal},
+                        // The exchange's addresses: empty takes the environment's hosts.
+                        new SettingItemString(BybitV5Consts.RestUrlName, string.Empty),
+                        new SettingItemString(BybitV5Consts.WsUrlName, string.Empty),
                     }),
                     new SettingItemGroup(Resources.trading,
                     new List<SettingItem>
@@ -276,6 +279,21 @@ public class BybitVendor : Vendor
             LoadOpenInterest = loadOpenInterest
         };
 
+        // Addresses given in the connection's settings take the place of the environment's hosts.
+        var restUrl = settings.GetValueOrDefault(string.Empty, new string[] { Resources.connection, BybitV5Consts.RestUrlName });
+        if (!string.IsNullOrEmpty(restUrl))
+            _settings.Rest = _settings.ServerTimeRest = restUrl.TrimEnd('/');
+        var wsUrl = settings.GetValueOrDefault(string.Empty, new string[] { Resources.connection, BybitV5Consts.WsUrlName })?.TrimEnd('/');
+        if (!string.IsNullOrEmpty(wsUrl))
+        {
+            _settings.SpotWss = wsUrl + "/v5/public/spot";
+            _settings.PerpetualWss = wsUrl + "/v5/public/linear";
+            _settings.InverseWss = wsUrl + "/v5/public/inverse";
+            _settings.OptionsWss = wsUrl + "/v5/public/option";
+            _settings.PrivateWss = wsUrl + "/v5/private";
+            _settings.TradingWss = wsUrl + "/v5/trade";
+        }
+
         // The product path falls back to the vendor name when the setting is absent or empty, and
         // the same path is handed to whichever wrapper is built.
         var productRelativePath = settings.GetValueOrDefault(string.Empty, new string[] { Resources.productRelativePathKey });
@@ -288,7 +306,7 @@ public class BybitVendor : Vendor
         {
             var marketClient = new BybitMarketClient(_settings);
 
-            _client = new BybitExternalMarketDataVendorWrapper(marketClient, _externalMarketDataVendor, productRelativePath);
+            _client = new BybitV5VendorServiceImpl(marketClient, _externalMarketDataVendor, productRelativePath);
         }
         else if (connection == Resources.local)
         {
@@ -306,7 +324,7 @@ public class BybitVendor : Vendor
 
             // The history-loading flags are applied only to the trading wrapper; the market-data
             // wrapper has no such properties set.
-            _client = new BybitTradingVendorWrapper(tradingClient, _externalMarketDataVendor, productRelativePath)
+            _client = new 낗.낗냝(tradingClient, _externalMarketDataVendor, productRelativePath)
             {
                 LoadUserTradesHistory = settings.GetValueOrDefault(false, new string[] { Resources.trading, Resources.loadUserTradesHistory }),
                 LoadUserOrdersHistory = settings.GetValueOrDefault(false, new string[] { Resources.trading, Resources.loadUserOrdersHistory })

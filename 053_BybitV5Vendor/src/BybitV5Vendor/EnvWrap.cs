@@ -184,7 +184,7 @@ namespace BybitV5Vendor
         // of either the terminal id or the name. An empty filter matches every symbol of the
         // listed types, and a null filter throws once enumeration begins.
         if (
-          types.Contains(BybitConverter.ToSymbolType(symbol.Type)) &&
+          types.Contains(BybitV5Extensions.ToSymbolType(symbol.Type)) &&
           (symbol.TerminalSymbolId.Contains(filter, StringComparison.InvariantCultureIgnoreCase) ||
           symbol.SymbolName.Contains(filter, StringComparison.InvariantCultureIgnoreCase))
         )
@@ -201,7 +201,7 @@ namespace BybitV5Vendor
         // This method reads only the futures collection, and the Type check narrows it further to
         // entries whose type is Future.
         if (
-          symbol.Type == BybitSymbolType.Future &&
+          symbol.Type == BybitSymbolType.Futures &&
           symbol.BaseCoin == baseCoin
         )
         {

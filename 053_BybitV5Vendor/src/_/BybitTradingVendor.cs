@@ -17,6 +17,8 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.DataLayer.ExternalMarketDataVendor;
+using BybitV5Vendor;
+using BybitV5Vendor.Internal;
 using AdditionalInfoItem = TradingPlatform.BusinessLayer.AdditionalInfoItem;
 using CancellationToken = System.Threading.CancellationToken;
 using CancellationTokenSource = System.Threading.CancellationTokenSource;
@@ -30,7 +32,7 @@ using SettingItemLabel = TradingPlatform.BusinessLayer.SettingItemLabel;
 
 namespace 낗
 {
-    internal class 낗냝 : 낗낢, 낗넏
+    internal class 낗냝 : BybitV5VendorServiceImpl, ISymbolLookup
     {
         /// <summary>
         /// Client for interacting with the Bybit trading API.
@@ -40,17 +42,17 @@ namespace 낗
         /// <summary>
         /// Open Orders storage
         /// </summary>
-        private readonly 낗낻<BybitCategory, string, BybitOrder> openOrders;
+        private readonly TradingObjectCache<BybitCategory, string, BybitOrder> openOrders;
 
         /// <summary>
         /// Open Positions Storage
         /// </summary>
-        private readonly 낗낻<BybitCategory, string, BybitPosition> openPositions;
+        private readonly TradingObjectCache<BybitCategory, string, BybitPosition> openPositions;
 
         /// <summary>
         /// Wallet Coin Balance Storage
         /// </summary>
-        private readonly 낗낻<BybitAccountType, string, BybitWalletCoinBalance> walletBalances;
+        private readonly TradingObjectCache<BybitAccountType, string, BybitWalletCoinBalance> walletBalances;
 
         /// <summary>
         /// Cross Rate Cache
@@ -93,9 +95,9 @@ namespace 낗
             tradingClient = client;
 
             crossRates = new ConcurrentDictionary<BybitAccountType, CrossRateCache>();
-            openOrders = new 낗낻<BybitCategory, string, BybitOrder>();
-            openPositions = new 낗낻<BybitCategory, string, BybitPosition>();
-            walletBalances = new 낗낻<BybitAccountType, string, BybitWalletCoinBalance>();
+            openOrders = new TradingObjectCache<BybitCategory, string, BybitOrder>();
+            openPositions = new TradingObjectCache<BybitCategory, string, BybitPosition>();
+            walletBalances = new TradingObjectCache<BybitAccountType, string, BybitWalletCoinBalance>();
         }
 
         /// <inheritdoc />
@@ -128,7 +130,7 @@ namespace 낗
             var allowedCategories = GetAllowedCategories().ToArray();
             foreach (BybitCategory category in allowedCategories)
             {
-                string status = category is BybitCategory.LINEAR or BybitCategory.INVERSE
+                string status = category is BybitCategory.Linear or BybitCategory.Inverse
                     ? $"{a.k.낒냀()}{category}{a.k.낒냼()}"
                     : $"{a.k.낒냀()}{category}{a.k.낒냞()}";
                 connectRequestParameters.ConnectingProgress.Report(status);
@@ -136,15 +138,15 @@ namespace 낗
                 var positions = Array.Empty<BybitPosition>();
                 switch (category)
                 {
-                    case BybitCategory.LINEAR:
-                        var linearSymbols = 낒낛낛.FutureSymbols.Where(IsAllowedFuture);
+                    case BybitCategory.Linear:
+                        var linearSymbols = SymbolManager.FutureSymbols.Where(IsAllowedFuture);
                         positions = tradingClient.GetLinearPositions(linearSymbols, token, ref message);
                         break;
-                    case BybitCategory.INVERSE:
-                        var inverseSymbols = 낒낛낛.FutureSymbols.Where(s => s.IsInverse);
+                    case BybitCategory.Inverse:
+                        var inverseSymbols = SymbolManager.FutureSymbols.Where(s => s.IsInverse);
                         positions = tradingClient.GetInversePositions(inverseSymbols, token, ref message);
                         break;
-                    case BybitCategory.OPTION:
+                    case BybitCategory.Option:
                         positions = tradingClient.GetOptionOpenPositions(token, ref message);
                         break;
                 }
@@ -161,7 +163,7 @@ namespace 낗
                     // stores and lookups key on it.
                     position.Category = category;
                     if (position.IsOpened)
-                        openPositions.낿(position);
+                        openPositions.Add(position);
 
                     // Symbol settings are also refreshed from positions that are not open, so
                     // modes and leverage stay known without an open position.
@@ -169,7 +171,7 @@ namespace 낗
                 }
 
                 // Fee rates are not requested for linear and inverse futures on demo.
-                if (!ClientSettings.IsDemo || category is not (BybitCategory.INVERSE or BybitCategory.LINEAR))
+                if (!ClientSettings.IsDemo || category is not (BybitCategory.Inverse or BybitCategory.Linear))
                 {
                     status = $"{a.k.낒냀()}{category}{a.k.낒냴()}";
                     connectRequestParameters.ConnectingProgress.Report(status);
@@ -185,9 +187,9 @@ namespace 낗
                     {
                         // Option fees apply per base coin, so every option symbol with that base
                         // coin gets the rate.
-                        if (category is BybitCategory.OPTION)
+                        if (category is BybitCategory.Option)
                         {
-                            foreach (BybitOptionSymbol symbol in 낒낛낛.OptionSymbols)
+                            foreach (BybitOptionSymbol symbol in SymbolManager.OptionSymbols)
                             {
                                 if (symbol.BaseCoin == feeRate.BaseCoin)
                                 {
@@ -198,7 +200,7 @@ namespace 낗
                         }
                         else
                         {
-                            if (낒낛낛.낿(category, feeRate.Symbol, out BybitSymbol symbol))
+                            if (SymbolManager.TryGetSymbol(category, feeRate.Symbol, out BybitSymbol symbol))
                             {
                                 symbol.TakerFeeRate = feeRate.TakerFeeRate;
                                 symbol.MakerFeeRate = feeRate.MakerFeeRate;
@@ -233,7 +235,7 @@ namespace 낗
                                 foreach (BybitWalletCoinBalance coin in balance.Coins)
                                 {
                                     coin.Category = BybitAccountType.INVERSE;
-                                    walletBalances.낿(coin);
+                                    walletBalances.Add(coin);
                                 }
                             }
                         }
@@ -277,34 +279,34 @@ namespace 낗
             //must be the last request within the connection!!!
             foreach (BybitCategory category in allowedCategories)
             {
-                string status = category is BybitCategory.LINEAR or BybitCategory.INVERSE
+                string status = category is BybitCategory.Linear or BybitCategory.Inverse
                     ? $"{a.k.낒냀()}{category}{a.k.낒냋()}"
                     : $"{a.k.낒냀()}{category}{a.k.낒냄()}";
                 connectRequestParameters.ConnectingProgress.Report(status);
                 var categoryOpenOrders = Array.Empty<BybitOrder>();
                 switch (category)
                 {
-                    case BybitCategory.SPOT:
+                    case BybitCategory.Spot:
                         // The standard filter is always requested. Classic accounts also request
                         // the TP/SL filter, which spot margin trading uses.
-                        var spotFilters = new List<BybitOrderFilter> { BybitOrderFilter.ORDER }; // returns standard orders
+                        var spotFilters = new List<BybitOrderFilter> { BybitOrderFilter.Order }; // returns standard orders
                         if (apiKeyInformation.IsNormalAccount)
-                            spotFilters.Add(BybitOrderFilter.TP_SL_ORDER); // returns tp/sl and tpslOrder created by spot margin trade
+                            spotFilters.Add(BybitOrderFilter.TpSlOrder); // returns tp/sl and tpslOrder created by spot margin trade
 
                         categoryOpenOrders = tradingClient.GetSpotOpenOrders(token, spotFilters.ToArray(), ref message);
                         break;
 
-                    case BybitCategory.LINEAR:
+                    case BybitCategory.Linear:
                         // Linear open orders are requested per settle coin. Coins not allowed by
                         // settings are removed first.
                         var linearSettleCoin = GetSettleCoins(false, true).ToArray();
                         categoryOpenOrders = tradingClient.GetLinearOpenOrdersBySettleCoins(linearSettleCoin, token, ref message);
                         break;
-                    case BybitCategory.INVERSE:
+                    case BybitCategory.Inverse:
                         var inverseSettleCoin = GetSettleCoins(true, false).ToArray();
                         categoryOpenOrders = tradingClient.GetInverseOpenOrdersBySettleCoins(inverseSettleCoin, token, ref message);
                         break;
-                    case BybitCategory.OPTION:
+                    case BybitCategory.Option:
                         categoryOpenOrders = tradingClient.GetOptionOpenOrders(token, ref message);
                         break;
                 }
@@ -318,7 +320,7 @@ namespace 낗
                 foreach (BybitOrder order in categoryOpenOrders)
                 {
                     order.Category = category;
-                    openOrders.낿(order);
+                    openOrders.Add(order);
                 }
             }
 
@@ -339,8 +341,8 @@ namespace 낗
             }
 
             // Cross rates and balances are polled every 10 seconds in addition to pushed updates.
-            낒낛넀.BeginRepeat(RefreshCrossRates, TimeSpan.FromSeconds(10)); //refresh cross-rate values
-            낒낛넀.BeginRepeat(RefreshWalletBalances, TimeSpan.FromSeconds(10)); //refresh wallet balances
+            ActionRepeater.BeginRepeat(RefreshCrossRates, TimeSpan.FromSeconds(10)); //refresh cross-rate values
+            ActionRepeater.BeginRepeat(RefreshWalletBalances, TimeSpan.FromSeconds(10)); //refresh wallet balances
 
             base.OnConnected(token);
         }
@@ -385,12 +387,12 @@ namespace 낗
                 new() { Name = a.k.낒낸(), Value = true },
             };
             // Index symbols are shown but cannot be traded.
-            foreach (BybitIndexSymbol symbol in 낒낛낛.IndexSymbols)
+            foreach (BybitIndexSymbol symbol in SymbolManager.IndexSymbols)
                 messages.Add(new MessageRule() { Name = a.k.넆(), SymbolId = symbol.TerminalSymbolId, Value = false });
 
             if (ClientSettings.UseSpot)
             {
-                foreach (BybitSpotSymbol symbol in 낒낛낛.SpotSymbols)
+                foreach (BybitSpotSymbol symbol in SymbolManager.SpotSymbols)
                 {
                     messages.Add(new MessageRule
                         { Name = a.k.낒날(), Value = false, SymbolId = symbol.TerminalSymbolId });
@@ -403,7 +405,7 @@ namespace 낗
             // When USDC futures are not allowed, every USDC contract is disabled.
             if (!AllowToTradeUSDCFutures)
             {
-                foreach (BybitFutureSymbol symbol in 낒낛낛.FutureSymbols)
+                foreach (BybitFutureSymbol symbol in SymbolManager.FutureSymbols)
                 {
                     if (symbol.IsUSDCContract)
                         messages.Add(new MessageRule { Name = a.k.넆(), SymbolId = symbol.TerminalSymbolId, Value = false });
@@ -433,8 +435,8 @@ namespace 낗
             // entry per asset id.
             foreach (BybitWalletCoinBalance balance in walletBalances)
             {
-                string assetId = 낗냵.낿(balance);
-                if (!dictionary.ContainsKey(assetId) && base.낿(assetId, out MessageAsset asset))
+                string assetId = BybitV5Extensions.GetTitle(balance);
+                if (!dictionary.ContainsKey(assetId) && base.TryConvertCoinToMessageAsset(assetId, out MessageAsset asset))
                     dictionary.Add(asset.Id, asset);
             }
 
@@ -459,8 +461,8 @@ namespace 낗
         {
             // Options are disabled when this account cannot trade them, even though the symbol is
             // still returned.
-            if (!AllowToTradeOptions && 낒낛낛.낿(requestParameters.SymbolId, out BybitSymbol target) &&
-                target.Type == BybitSymbolType.OPTION)
+            if (!AllowToTradeOptions && SymbolManager.TryGetSymbol(requestParameters.SymbolId, out BybitSymbol target) &&
+                target.Type == BybitSymbolType.Option)
             {
                 //this message is sent only to disable the symbol
                 PushMessage(new MessageRule() { Name = a.k.넆(), SymbolId = requestParameters.SymbolId, Value = false });
@@ -498,7 +500,7 @@ namespace 낗
         /// <inheritdoc />
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
         {
-            if (!낒낛낛.낿(parameters.SymbolId, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(parameters.SymbolId, out BybitSymbol symbol))
                 return TradingOperationResult.CreateError(parameters.RequestId, $"{a.k.낒낦()}{parameters.SymbolId}");
 
             var operationResult = TradingOperationResult.CreateError(parameters.RequestId, a.k.낒낽());
@@ -507,7 +509,7 @@ namespace 낗
 
             if (parameters.OrderTypeId == a.k.낵()) //trailing-stop
             {
-                BybitPositionIdx? side = BybitApiHelper.GetPositionIdx(symbol, 낗냵.낭(낗냵.낿(parameters.Side)));
+                BybitPositionIdx? side = BybitApiHelper.GetPositionIdx(symbol, BybitV5Extensions.Opposite(BybitV5Extensions.ToBybitSide(parameters.Side)));
                 // The terminal gives the trail offset in ticks, and the exchange expects a price
                 // distance. Example: 25 ticks * 0.5 tick = 12.5. Decimal is used so the product
                 // does not pick up binary rounding.
@@ -530,10 +532,10 @@ namespace 낗
             else if (parameters.PositionId != null) //stops
             {
                 BybitPlaceTradingStopRequest tradingStop = null;
-                BybitPositionIdx? side = BybitApiHelper.GetPositionIdx(symbol, 낗냵.낭(낗냵.낿(parameters.Side)));
+                BybitPositionIdx? side = BybitApiHelper.GetPositionIdx(symbol, BybitV5Extensions.Opposite(BybitV5Extensions.ToBybitSide(parameters.Side)));
                 // A quantity is sent only when the symbol uses partial TP/SL. Otherwise null
                 // leaves the whole position covered.
-                double? quantity = symbol.SlTpMode == BybitTpSlMode.PARTIAL ? parameters.Quantity : null;
+                double? quantity = symbol.SlTpMode == BybitTpSlMode.Partial ? parameters.Quantity : null;
 
                 string orderTypeId = parameters.OrderTypeId;
                 if (orderTypeId == a.k.낶() || orderTypeId == a.k.넑())
@@ -549,7 +551,7 @@ namespace 낗
 
                 if (tradingStop != null)
                 {
-                    tradingStop.TpSlMode = BybitTpSlMode.FULL;
+                    tradingStop.TpSlMode = BybitTpSlMode.Full;
 
                     bool isOrderSent = tradingClient.SetTradingStop(tradingStop, parameters.CancellationToken,
                         out string errorMessage);
@@ -573,46 +575,46 @@ namespace 낗
                     // A spot market buy is sized in the quote coin. The base quantity is converted
                     // at the current ask and rounded to quote precision. Example: 0.5 * 60000 =
                     // 30000.
-                    double quantity = parameters.Side == Side.Buy && symbol.Type == BybitSymbolType.SPOT
-                        ? 낗냵.낿(parameters.Quantity * parameters.Symbol.Ask, symbol.LotSize.QuotePrecision.Value)
+                    double quantity = parameters.Side == Side.Buy && symbol.Type == BybitSymbolType.Spot
+                        ? BybitV5Extensions.RoundToPrecision(parameters.Quantity * parameters.Symbol.Ask, symbol.LotSize.QuotePrecision.Value)
                         : parameters.Quantity;
                     request = BybitPlaceOrderRequest.CreateMarketReqest(symbol, quantity,
-                        낗냵.낿(parameters.Side));
+                        BybitV5Extensions.ToBybitSide(parameters.Side));
                 }
                 else if (orderTypeId == a.k.낶())
                 {
                     request = BybitPlaceOrderRequest.CreateLimitReqest(symbol, parameters.Price, parameters.Quantity,
-                        낗냵.낿(parameters.Side),
-                        낗냵.낿(parameters.TimeInForce, parameters.OrderTypeId, postOnly));
+                        BybitV5Extensions.ToBybitSide(parameters.Side),
+                        BybitV5Extensions.ToBybitTimeInForce(parameters.TimeInForce, parameters.OrderTypeId, postOnly));
                 }
                 else if (orderTypeId == a.k.낲())
                 {
                     // A spot stop buy is sized in the quote coin too, but converted at the trigger
                     // price, because the fill price is not known yet.
-                    double stopQuantity = parameters.Side == Side.Buy && symbol.Type == BybitSymbolType.SPOT
-                        ? 낗냵.낿(parameters.Quantity * parameters.TriggerPrice, symbol.LotSize.QuotePrecision.Value)
+                    double stopQuantity = parameters.Side == Side.Buy && symbol.Type == BybitSymbolType.Spot
+                        ? BybitV5Extensions.RoundToPrecision(parameters.Quantity * parameters.TriggerPrice, symbol.LotSize.QuotePrecision.Value)
                         : parameters.Quantity;
 
-                    BybitTriggerDirection direction = 낗냵.낿(parameters);
+                    BybitTriggerDirection direction = BybitV5Extensions.GetTriggerDirection(parameters);
                     request = BybitPlaceOrderRequest.CreateStopReqest(symbol, parameters.TriggerPrice,
-                        stopQuantity, 낗냵.낿(parameters.Side), direction);
+                        stopQuantity, BybitV5Extensions.ToBybitSide(parameters.Side), direction);
 
                     // Spot conditional orders must carry the TP/SL order filter, or the exchange
                     // treats them as plain orders.
-                    if (symbol.Type == BybitSymbolType.SPOT)
-                        request.OrderFilter = BybitOrderFilter.TP_SL_ORDER;
+                    if (symbol.Type == BybitSymbolType.Spot)
+                        request.OrderFilter = BybitOrderFilter.TpSlOrder;
                 }
                 else if (orderTypeId == a.k.낢())
                 {
-                    BybitTriggerDirection triggerDirection = 낗냵.낿(parameters);
+                    BybitTriggerDirection triggerDirection = BybitV5Extensions.GetTriggerDirection(parameters);
                     request = BybitPlaceOrderRequest.CreateStopLimitReqest(symbol, parameters.Price,
                         parameters.TriggerPrice, parameters.Quantity,
-                        낗냵.낿(parameters.Side),
-                        낗냵.낿(parameters.TimeInForce, parameters.OrderTypeId, postOnly),
+                        BybitV5Extensions.ToBybitSide(parameters.Side),
+                        BybitV5Extensions.ToBybitTimeInForce(parameters.TimeInForce, parameters.OrderTypeId, postOnly),
                         triggerDirection);
 
-                    if (symbol.Type == BybitSymbolType.SPOT)
-                        request.OrderFilter = BybitOrderFilter.TP_SL_ORDER;
+                    if (symbol.Type == BybitSymbolType.Spot)
+                        request.OrderFilter = BybitOrderFilter.TpSlOrder;
                 }
                 else
                 {
@@ -643,7 +645,7 @@ namespace 낗
                     // A reducing order targets the position on the side opposite to its own. For
                     // example, a sell that reduces a long must use the long side's position index.
                     request.PositionIdx = reduceOnly ?
-                        BybitApiHelper.GetPositionIdx(symbol, 낗냵.낭(request.Side.Value)) :
+                        BybitApiHelper.GetPositionIdx(symbol, BybitV5Extensions.Opposite(request.Side.Value)) :
                         BybitApiHelper.GetPositionIdx(symbol, request.Side);
 
                     (double? stopLoss, double? takeProfit) = GetStopLossTakeProfitPrices(symbol, parameters);
@@ -675,7 +677,7 @@ namespace 낗
 
                     // An option order is always sent with a link id. When none is given, one is
                     // generated from a new GUID.
-                    if (symbol.Type == BybitSymbolType.OPTION && string.IsNullOrEmpty(request.OrderLinkId))
+                    if (symbol.Type == BybitSymbolType.Option && string.IsNullOrEmpty(request.OrderLinkId))
                         request.OrderLinkId = Guid.NewGuid().ToString().Replace(a.k.낒냚(), a.k.넇());
 
                     string errorMessage = null;
@@ -699,7 +701,7 @@ namespace 낗
         /// </summary>
         public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
         {
-            if (!낒낛낛.낿(parameters.SymbolId, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(parameters.SymbolId, out BybitSymbol symbol))
                 return TradingOperationResult.CreateError(parameters.RequestId, a.k.낒낦() + parameters.SymbolId);
 
             var operationResult = TradingOperationResult.CreateError(parameters.RequestId, a.k.낒낽());
@@ -717,18 +719,18 @@ namespace 낗
             // price, then placed as a trading stop.
             if (parameters.OrderTypeId == a.k.났())
             {
-                낗냟.낿(additionalParameters, parameters, true, parameters.TriggerPrice);
+                OrderSettingsHelper.AddTrailingActivePrice(additionalParameters, parameters, true, parameters.TriggerPrice);
 
                 return PlaceOrder(new PlaceOrderRequestParameters(parameters) { OrderTypeId = a.k.낵(), AdditionalParameters = additionalParameters });
             }
 
-            if (symbol.Type == BybitSymbolType.SPOT)
+            if (symbol.Type == BybitSymbolType.Spot)
             {
                 // spot orders are modified by cancel and replace
                 BybitOrder modifyingOrder = null;
                 // The link id is read before cancelling, so the replacement order can tell whether
                 // it would reuse the same link id.
-                var orderLinkId = openOrders.낿(BybitCategory.SPOT, parameters.OrderId, out modifyingOrder)
+                var orderLinkId = openOrders.TryGet(BybitCategory.Spot, parameters.OrderId, out modifyingOrder)
                     ? modifyingOrder.OrderLinkId
                     : null;
 
@@ -761,7 +763,7 @@ namespace 낗
             {
                 // Non-spot orders are amended in place. Orders missing from the local store are
                 // not amended, and the default error is returned.
-                if (openOrders.낿(symbol.Category, parameters.OrderId, out BybitOrder modifyingOrder))
+                if (openOrders.TryGet(symbol.Category, parameters.OrderId, out BybitOrder modifyingOrder))
                 {
                     var request = new BybitModifyOrderRequest(symbol, parameters.OrderId);
                     request.Quantity = parameters.Quantity;
@@ -801,7 +803,7 @@ namespace 낗
                                     out BybitTpSlTriggerType stopLossTriggerType))
                                 request.StopLossTriggerType = stopLossTriggerType;
                             else
-                                request.StopLossTriggerType = BybitTpSlTriggerType.LAST_PRICE;
+                                request.StopLossTriggerType = BybitTpSlTriggerType.LastPrice;
                         }
                         else
                         {
@@ -823,7 +825,7 @@ namespace 낗
                                     out BybitTpSlTriggerType takeProfitTriggerType))
                                 request.TakeProfitTriggerType = takeProfitTriggerType;
                             else
-                                request.TakeProfitTriggerType = BybitTpSlTriggerType.LAST_PRICE;
+                                request.TakeProfitTriggerType = BybitTpSlTriggerType.LastPrice;
                         }
                         else
                         {
@@ -848,7 +850,7 @@ namespace 낗
         /// <inheritdoc />
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
         {
-            if (!낒낛낛.낿(parameters.Order.Symbol.Id, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(parameters.Order.Symbol.Id, out BybitSymbol symbol))
                 return TradingOperationResult.CreateError(parameters.RequestId, a.k.낒낦() + parameters.Order.Symbol.Id);
 
             return CancelOrderInternal(parameters, symbol);
@@ -862,11 +864,11 @@ namespace 낗
             var request = new BybitCancelOrderRequest(symbol, parameters.OrderId);
 
             // Spot trailing-stop orders can be cancelled only with the TP/SL filter set.
-            if (openOrders.낿(symbol.Category, parameters.OrderId, out BybitOrder order) && symbol.Type == BybitSymbolType.SPOT)
+            if (openOrders.TryGet(symbol.Category, parameters.OrderId, out BybitOrder order) && symbol.Type == BybitSymbolType.Spot)
             {
                 // conditional spot orders need an explicit OrderFilter
-                if (order.StopOrderType == BybitStopOrderType.TrailingStop)
-                    request.OrderFilter = BybitOrderFilter.TP_SL_ORDER;
+                if (order.StopOrderType == BybitV5API.API.BybitStopOrderType.TrailingStop)
+                    request.OrderFilter = BybitOrderFilter.TpSlOrder;
             }
 
             tradingClient.SendCancelOrderRequest(request, parameters.CancellationToken, out string errorMessage);
@@ -882,7 +884,7 @@ namespace 낗
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
         {
             var orderCloningTags = new List<SettingItem>();
-            낗냟.낿(orderCloningTags, true);
+            OrderSettingsHelper.AddReduceOnly(orderCloningTags, true);
 
             return PlaceOrder(new PlaceOrderRequestParameters
             {
@@ -897,43 +899,45 @@ namespace 낗
         }
 
         /// <inheritdoc />
+#if BALANCE_CALCULATORS
         public override MarginInfo GetMarginInfo(OrderRequestParameters orderRequestParameters)
         {
             if (orderRequestParameters.Symbol.SymbolType != SymbolType.Futures &&
                 orderRequestParameters.Symbol.SymbolType != SymbolType.Swap)
                 return base.GetMarginInfo(orderRequestParameters);
 
-            if (!낒낛낛.낿(orderRequestParameters.SymbolId, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(orderRequestParameters.SymbolId, out BybitSymbol symbol))
                 return base.GetMarginInfo(orderRequestParameters);
 
             Asset marginAsset = symbol.IsInverse
-                ? 낗냁.낿(orderRequestParameters)
-                : 낗냱.낿(orderRequestParameters);
+                ? BybitInverseMarginCalculator.GetBalanceAsset(orderRequestParameters)
+                : BybitLinearMarginCalculator.GetBalanceAsset(orderRequestParameters);
 
-            if (!낿(orderRequestParameters.Symbol, marginAsset, out double availableBalance))
+            if (!TryGetAssetValue(orderRequestParameters.Symbol, marginAsset, out double availableBalance))
                 return base.GetMarginInfo(orderRequestParameters);
 
-            낗넁 data = symbol.IsInverse
-                ? 낗냁.낿(orderRequestParameters, symbol)
-                : 낗냱.낿(orderRequestParameters, symbol);
+            BybitOrderCostInfo data = symbol.IsInverse
+                ? BybitInverseMarginCalculator.CalculateOrderCost(orderRequestParameters, symbol)
+                : BybitLinearMarginCalculator.CalculateOrderCost(orderRequestParameters, symbol);
 
             var stringBuilder = new StringBuilder();
             return new MarginInfo(new SettingItem[]
             {
-                new SettingItemLabel(a.k.낒냇(), 낗넁.낿(stringBuilder, data.OrderCost, marginAsset)),
-                new SettingItemLabel(a.k.낒넁(), 낗넁.낿(stringBuilder, availableBalance, marginAsset)),
-                new SettingItemLabel(a.k.낒넏(), 낗넁.낿(stringBuilder, data.InitMargin, marginAsset)),
-                new SettingItemLabel(a.k.낒냧(), 낗넁.낿(stringBuilder, data.FeeToOpen, marginAsset)),
-                new SettingItemLabel(a.k.낒냪(), 낗넁.낿(stringBuilder, data.BankruptcyPrice, marginAsset)),
-                new SettingItemLabel(a.k.낒냟(), 낗넁.낿(stringBuilder, data.FeeToClose, marginAsset)),
-                new SettingItemLabel(a.k.낻(), 낗넁.낿(stringBuilder, data.Leverage))
+                new SettingItemLabel(a.k.낒냇(), BybitOrderCostInfo.FormatAmount(stringBuilder, data.OrderCost, marginAsset)),
+                new SettingItemLabel(a.k.낒넁(), BybitOrderCostInfo.FormatAmount(stringBuilder, availableBalance, marginAsset)),
+                new SettingItemLabel(a.k.낒넏(), BybitOrderCostInfo.FormatAmount(stringBuilder, data.InitMargin, marginAsset)),
+                new SettingItemLabel(a.k.낒냧(), BybitOrderCostInfo.FormatAmount(stringBuilder, data.FeeToOpen, marginAsset)),
+                new SettingItemLabel(a.k.낒냪(), BybitOrderCostInfo.FormatAmount(stringBuilder, data.BankruptcyPrice, marginAsset)),
+                new SettingItemLabel(a.k.낒냟(), BybitOrderCostInfo.FormatAmount(stringBuilder, data.FeeToClose, marginAsset)),
+                new SettingItemLabel(a.k.낻(), BybitOrderCostInfo.FormatLeverage(stringBuilder, data.Leverage))
             });
         }
+#endif
 
         /// <inheritdoc />
         public override PnL CalculatePnL(PnLRequestParameters parameters)
         {
-            if (!낒낛낛.낿(parameters.Symbol.Id, out BybitSymbol bybitSymbol))
+            if (!SymbolManager.TryGetSymbol(parameters.Symbol.Id, out BybitSymbol bybitSymbol))
                 return base.CalculatePnL(parameters);
 
             double gross, fee, feeTaker;
@@ -1021,8 +1025,8 @@ namespace 낗
         {
             message = null;
             var categories = apiKeyInformation.IsNormalAccount
-                ? new[] { BybitCategory.INVERSE, BybitCategory.LINEAR, BybitCategory.SPOT }
-                : new[] { BybitCategory.INVERSE, BybitCategory.LINEAR, BybitCategory.SPOT, BybitCategory.OPTION };
+                ? new[] { BybitCategory.Inverse, BybitCategory.Linear, BybitCategory.Spot }
+                : new[] { BybitCategory.Inverse, BybitCategory.Linear, BybitCategory.Spot, BybitCategory.Option };
 
             foreach (BybitCategory category in categories)
             {
@@ -1036,7 +1040,7 @@ namespace 낗
         /// <inheritdoc cref="CancelAllOpenOrdersRequests.CancelAllOpenOrdersOnSymbolAndAccountRequest"/>
         private bool CancelAllOrders(string symbolId, CancellationToken token, out string message)
         {
-            if (!낒낛낛.낿(symbolId, out BybitSymbol target))
+            if (!SymbolManager.TryGetSymbol(symbolId, out BybitSymbol target))
             {
                 message = a.k.낒넑() + symbolId + a.k.낒낵();
                 return false;
@@ -1051,7 +1055,7 @@ namespace 낗
             message = null;
             string lastMessage = null;
 
-            if (!낒낛낛.낿(symbolId, out BybitSymbol bybitSymbol))
+            if (!SymbolManager.TryGetSymbol(symbolId, out BybitSymbol bybitSymbol))
             {
                 message = a.k.낒넑() + symbolId + a.k.낒낵();
                 return false;
@@ -1128,10 +1132,10 @@ namespace 낗
                     var orderHistory = Array.Empty<BybitOrder>();
 
                     // On spot-market orders are splitted between standard and conditional orders, so to retrieve full list of user orders two separate API calls are needed
-                    if (category == BybitCategory.SPOT && apiKeyInformation.IsNormalAccount)
+                    if (category == BybitCategory.Spot && apiKeyInformation.IsNormalAccount)
                     {
                         BybitOrder[] standardOrders = tradingClient.GetOrdersHistory(category, interval.From,
-                            interval.To, BybitOrderFilter.ORDER, token, ref errorMessage);
+                            interval.To, BybitOrderFilter.Order, token, ref errorMessage);
                         if (token.IsCancellationRequested)
                             return array;
 
@@ -1140,7 +1144,7 @@ namespace 낗
                         if (string.IsNullOrEmpty(errorMessage))
                         {
                             BybitOrder[] conditionalOrders = tradingClient.GetOrdersHistory(category, interval.From,
-                                interval.To, BybitOrderFilter.TP_SL_ORDER, token, ref errorMessage);
+                                interval.To, BybitOrderFilter.TpSlOrder, token, ref errorMessage);
                             if (token.IsCancellationRequested)
                                 return array;
 
@@ -1211,7 +1215,7 @@ namespace 낗
                 {
                     // Unknown symbols are skipped silently, so progress may not reach 100 until
                     // the final report.
-                    if (!낒낛낛.낿(symbolId, out BybitSymbol symbol))
+                    if (!SymbolManager.TryGetSymbol(symbolId, out BybitSymbol symbol))
                         continue;
 
                     foreach (Interval<DateTime> interval in intervals)
@@ -1290,14 +1294,14 @@ namespace 낗
             if (modeText == current)
                 return;
 
-            bool isIsolated = symbol.MarginMode == BybitMarginMode.ISOLATED_MARGIN;
+            bool isIsolated = symbol.MarginMode == BybitMarginMode.Isolated;
             // A fixed leverage of 10 is sent for both sides when switching margin mode.
             int leverage = 10;
 
             using var timeout = new CancellationTokenSource(TimeSpan.FromSeconds(30));
             string message = null;
             // The request always switches to the opposite of the current mode.
-            tradingClient.SwitchMarginMode(symbol, isIsolated ? BybitMarginMode.CROSS_MARGIN : BybitMarginMode.ISOLATED_MARGIN
+            tradingClient.SwitchMarginMode(symbol, isIsolated ? BybitMarginMode.Cross : BybitMarginMode.Isolated
                 , leverage, leverage, timeout.Token, ref message);
 
             if (!string.IsNullOrEmpty(message))
@@ -1312,26 +1316,26 @@ namespace 낗
             if (settingItem.Value is not double newValue)
                 return;
 
-            BybitLeverage leverage = symbol.MarginMode == BybitMarginMode.ISOLATED_MARGIN
+            BybitLeverage leverage = symbol.MarginMode == BybitMarginMode.Isolated
                 ? symbol.IsolatedLeverage
                 : symbol.CrossLeverage;
 
             double? longLeverageValue =
-                symbol.PositionMode == BybitPositionMode.MERGED_SINGLE_MODE ? leverage.Common : leverage.Long;
+                symbol.PositionMode == BybitPositionMode.OneWay ? leverage.Common : leverage.Long;
 
-            double? shortLeverageValue = symbol.PositionMode == BybitPositionMode.MERGED_SINGLE_MODE
+            double? shortLeverageValue = symbol.PositionMode == BybitPositionMode.OneWay
                 ? leverage.Common
                 : leverage.Short;
 
             // Nothing is sent when the edited side already has the requested value.
-            if (side == BybitSide.BUY && longLeverageValue == newValue || side == BybitSide.SELL &&
+            if (side == BybitSide.Buy && longLeverageValue == newValue || side == BybitSide.Sell &&
                 shortLeverageValue == newValue)
                 return;
 
             // In one-way mode, and for unified regular-margin accounts (except inverse on v1), one
             // leverage applies to both sides, so both are set to the new value.
-            if (symbol.PositionMode == BybitPositionMode.MERGED_SINGLE_MODE ||
-                apiKeyInformation.MarginMode == BybitUnifiedMarginMode.REGULAR_MARGIN && (apiKeyInformation.IsUTAV2 ||
+            if (symbol.PositionMode == BybitPositionMode.OneWay ||
+                apiKeyInformation.MarginMode == BybitUnifiedMarginMode.Regular && (apiKeyInformation.IsUTAV2 ||
                 apiKeyInformation.IsUTAV1 && !symbol.IsInverse))
             {
                 shortLeverageValue = newValue;
@@ -1339,9 +1343,9 @@ namespace 낗
             }
             else
             {
-                if (side == BybitSide.BUY)
+                if (side == BybitSide.Buy)
                     longLeverageValue = newValue;
-                else if (side == BybitSide.SELL)
+                else if (side == BybitSide.Sell)
                     shortLeverageValue = newValue;
             }
 
@@ -1359,9 +1363,9 @@ namespace 낗
         /// <summary>
         /// Tries to convert Bybit symbol to MessageSymbol
         /// </summary>
-        protected override bool 낿(BybitSymbol symbol, out MessageSymbol message)
+        protected override bool TryConvertSymbolToMessageSymbol(BybitSymbol symbol, out MessageSymbol message)
         {
-            if (!base.낿(symbol, out message))
+            if (!base.TryConvertSymbolToMessageSymbol(symbol, out message))
                 return false;
 
             message.SymbolAdditionalInfo.Add(new AdditionalInfoItem
@@ -1388,7 +1392,7 @@ namespace 낗
                 Hidden = symbol.TakerFeeRate == null,
             });
 
-            var futureSymbol = symbol.Type is BybitSymbolType.INVERSE or BybitSymbolType.LINEAR
+            var futureSymbol = symbol.Type is BybitSymbolType.Perpetual or BybitSymbolType.Futures
                 ? symbol as BybitFutureSymbol
                 : null;
 
@@ -1410,15 +1414,15 @@ namespace 낗
                     SettingItem = new SettingItemSelector(a.k.낒낢(), symbol.PositionMode?.GetDescription() ?? string.Empty,
                         new[]
                         {
-                            BybitPositionMode.MERGED_SINGLE_MODE.GetDescription(),
-                            BybitPositionMode.BOTH_SIDES_MODE.GetDescription(),
+                            BybitPositionMode.OneWay.GetDescription(),
+                            BybitPositionMode.Hedge.GetDescription(),
                         }),
                     ValueChanged = settingItem => SetPositionMode(settingItem, futureSymbol)
                 };
 
             message.SymbolAdditionalInfo.Add(positionMode);
 
-            message.NettingType = 낗냵.낿(symbol.PositionMode);
+            message.NettingType = BybitV5Extensions.ToNettingType(symbol.PositionMode);
 
             var marginMode = new AdditionalInfoItem
             {
@@ -1438,21 +1442,21 @@ namespace 낗
                     SettingItem = new SettingItemSelector(a.k.낒낾(), symbol.MarginMode?.GetDescription() ?? string.Empty,
                         new[]
                         {
-                            BybitMarginMode.CROSS_MARGIN.GetDescription(),
-                            BybitMarginMode.ISOLATED_MARGIN.GetDescription(),
+                            BybitMarginMode.Cross.GetDescription(),
+                            BybitMarginMode.Isolated.GetDescription(),
                         }),
                     ValueChanged = settingItem => SwitchMarginMode(settingItem, symbol)
                 };
 
             message.SymbolAdditionalInfo.Add(marginMode);
 
-            BybitLeverage leverage = symbol.MarginMode == BybitMarginMode.ISOLATED_MARGIN
+            BybitLeverage leverage = symbol.MarginMode == BybitMarginMode.Isolated
                 ? symbol.IsolatedLeverage
                 : symbol.CrossLeverage;
 
             if (leverage != null)
             {
-                double? longLeverageValue = symbol.PositionMode == BybitPositionMode.MERGED_SINGLE_MODE
+                double? longLeverageValue = symbol.PositionMode == BybitPositionMode.OneWay
                     ? leverage.Common
                     : leverage.Long;
 
@@ -1474,12 +1478,12 @@ namespace 낗
                             Increment = symbol.Leverage.Step, UseTradingNumeric = true,
                             DecimalPlaces = CoreMath.GetValuePrecision((decimal)symbol.Leverage.Step),
                         },
-                        ValueChanged = settingItem => SetLeverage(settingItem, symbol, BybitSide.BUY)
+                        ValueChanged = settingItem => SetLeverage(settingItem, symbol, BybitSide.Buy)
                     },
                 });
 
 
-                double? shortLeverageValue = symbol.PositionMode == BybitPositionMode.MERGED_SINGLE_MODE
+                double? shortLeverageValue = symbol.PositionMode == BybitPositionMode.OneWay
                     ? leverage.Common
                     : leverage.Short;
 
@@ -1503,7 +1507,7 @@ namespace 낗
                             UseTradingNumeric = true,
                             DecimalPlaces = CoreMath.GetValuePrecision((decimal)symbol.Leverage.Step)
                         },
-                        ValueChanged = settingItem => SetLeverage(settingItem, symbol, BybitSide.SELL)
+                        ValueChanged = settingItem => SetLeverage(settingItem, symbol, BybitSide.Sell)
                     },
                 });
             }
@@ -1629,7 +1633,7 @@ namespace 낗
                 );
             }
 
-            if (!낗냵.낿(info.Created))
+            if (!BybitV5Extensions.IsUnixDefault(info.Created))
             {
                 account.AccountAdditionalInfo.Add(
                     new AdditionalInfoItem()
@@ -1655,7 +1659,7 @@ namespace 낗
                     NameKey = loc.key(a.k.낒냾()),
                     ToolTipKey = loc.@_(a.k.낒냾(), null, a.k.낒났()),
                     SortIndex = 100,
-                    Value = !낗냵.낿(info.Expired) ? info.Expired : DateTime.MaxValue,
+                    Value = !BybitV5Extensions.IsUnixDefault(info.Expired) ? info.Expired : DateTime.MaxValue,
                     Hidden = false,
                 }
             );
@@ -1670,7 +1674,7 @@ namespace 낗
         private bool TryConvert(BybitOrder order, out MessageOpenOrder message)
         {
             message = null;
-            if (!낒낛낛.낿(order.Category, order.Symbol, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(order.Category, order.Symbol, out BybitSymbol symbol))
                 return false;
 
             message = new MessageOpenOrder(symbol.TerminalSymbolId)
@@ -1679,22 +1683,22 @@ namespace 낗
                 AverageFillPrice = order.AvgFilledPrice ?? 0,
                 FilledQuantity = order.CumExecQty ?? 0,
                 TotalQuantity = order.Qty ?? 0,
-                Side = 낗냵.낒(order.Side),
+                Side = BybitV5Extensions.ToSide(order.Side),
                 OrderId = order.Id,
-                OrderTypeId = 낗냵.낿(order),
+                OrderTypeId = BybitV5Extensions.GetOrderTypeId(order),
                 Price = order.Price ?? 0,
                 TriggerPrice = order.TriggerPrice ?? 0,
-                Status = 낗냵.낿(order.OrderStatus.Value),
-                TimeInForce = 낗냵.낿(order.TimeInForce.Value),
+                Status = BybitV5Extensions.ToOrderStatus(order.OrderStatus.Value),
+                TimeInForce = BybitV5Extensions.ToTimeInForce(order.TimeInForce.Value),
                 OriginalStatus = order.OrderStatus.GetEnumMember(),
                 LastUpdateTime = order.UpdatedTime,
                 Comment = order.OrderLinkId,
                 AdditionalInfoItems = new List<AdditionalInfoItem>(),
             };
 
-            if (order.StopOrderType == BybitStopOrderType.TrailingStop
+            if (order.StopOrderType == BybitV5API.API.BybitStopOrderType.TrailingStop
                 && order.OrderType == BybitOrderType.Market
-                && order.Side == BybitSide.BUY)
+                && order.Side == BybitSide.Buy)
             {
                 // quantity of a buy trailing stop order is converted using its trigger price
                 message.TotalQuantity = order.Qty / order.TriggerPrice ?? 0;
@@ -1711,9 +1715,9 @@ namespace 낗
 
                 // Protective orders are linked to a position id. In one-way mode the id has no
                 // side. Otherwise it uses the side of the position the order closes.
-                message.PositionId = symbol.PositionMode == BybitPositionMode.MERGED_SINGLE_MODE
-                    ? BybitApiHelper.GeneratePositionId(symbol.BybitSymbolId, null)
-                    : BybitApiHelper.GeneratePositionId(symbol.BybitSymbolId, 낗냵.낭(order.Side));
+                message.PositionId = symbol.PositionMode == BybitPositionMode.OneWay
+                    ? BybitApiHelper.GeneratePositionId(symbol.BybitSymbolId, (BybitSide?)null)
+                    : BybitApiHelper.GeneratePositionId(symbol.BybitSymbolId, BybitV5Extensions.Opposite(order.Side));
             }
 
             // Attached SL and TP offsets are measured from the trigger price for stop types and
@@ -1739,7 +1743,7 @@ namespace 낗
                 message.AdditionalInfoItems.Add(new AdditionalInfoItem
                     { Id = a.k.넊(), NameKey = a.k.넊(), Value = true });
 
-            if (order.StopOrderType == BybitStopOrderType.TrailingStop)
+            if (order.StopOrderType == BybitV5API.API.BybitStopOrderType.TrailingStop)
                 message.AdditionalInfoItems.Add(new AdditionalInfoItem
                     { Id = a.k.낒낖(), NameKey = a.k.낒낖(), Value = true });
 
@@ -1756,7 +1760,7 @@ namespace 낗
         private bool TryConvert(BybitPosition position, out MessageOpenPosition message)
         {
             message = null;
-            if (!낒낛낛.낿(position.Category, position.Symbol, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(position.Category, position.Symbol, out BybitSymbol symbol))
                 return false;
 
             message = new MessageOpenPosition(symbol.TerminalSymbolId)
@@ -1766,7 +1770,7 @@ namespace 낗
                 OpenPrice = position.Price ?? 0,
                 PositionId = position.Id,
                 Quantity = position.Size ?? 0,
-                Side = 낗냵.낒(position.Side.Value),
+                Side = BybitV5Extensions.ToSide(position.Side.Value),
                 OpenTime = position.UpdatedTime,
             };
 
@@ -1782,7 +1786,7 @@ namespace 낗
             {
                 AccountId = apiKeyInformation.Id,
                 TotalBalance = balance.WalletBalance ?? 0,
-                AssetId = 낗냵.낿(balance),
+                AssetId = BybitV5Extensions.GetTitle(balance),
                 Equity = balance.Equity ?? 0,
                 AvailableBalance = balance.Available,
                 ReservedBalance = balance.Locked,
@@ -1821,7 +1825,7 @@ namespace 낗
             if (execution.ExecType != a.k.낒냦())
                 return false;
 
-            if (!낒낛낛.낿(execution.Category, execution.Symbol, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(execution.Category, execution.Symbol, out BybitSymbol symbol))
                 return false;
 
             message = new MessageTrade
@@ -1829,10 +1833,10 @@ namespace 낗
                 AccountId = apiKeyInformation.Id,
                 SymbolId = symbol.TerminalSymbolId,
                 OrderId = execution.Id,
-                OrderTypeId = 낗냵.낿(execution),
+                OrderTypeId = BybitV5Extensions.GetOrderTypeId(execution),
                 Price = execution.ExecPrice ?? 0,
                 Quantity = execution.ExecQty ?? 0,
-                Side = 낗냵.낒(execution.Side.Value),
+                Side = BybitV5Extensions.ToSide(execution.Side.Value),
                 DateTime = execution.ExecTime,
                 TradeId = execution.ExecId, // executionID
                 Comment = execution.OrderLinkId, // ClientID
@@ -1844,31 +1848,33 @@ namespace 낗
         }
 
         /// <inheritdoc />
-        protected override IBalanceCalculator 냶(TradingPlatform.BusinessLayer.Symbol symbol, Account account)
+#if BALANCE_CALCULATORS
+        protected override IBalanceCalculator CreateBalanceCalculator(TradingPlatform.BusinessLayer.Symbol symbol, Account account)
         {
             switch (symbol.SymbolType)
             {
                 case SymbolType.Crypto:
-                    return new 낗냜(this);
+                    return new BybitSpotCalculator(this);
 
                 case SymbolType.Futures:
                 case SymbolType.Swap:
                     // Futures not in the exchange list, or neither inverse nor linear, fall back
                     // to the base calculator.
-                    if (!낒낛낛.FutureSymbols.낿(symbol.Id, out BybitFutureSymbol futureSymbol))
+                    if (!SymbolManager.FutureSymbols.TryGetByTerminalId(symbol.Id, out BybitFutureSymbol futureSymbol))
                         break;
 
                     if (futureSymbol.IsInverse)
-                        return new 낗냁(this);
+                        return new BybitInverseMarginCalculator(this);
 
                     if (futureSymbol.IsLinear)
-                        return new 낗냱(this);
+                        return new BybitLinearMarginCalculator(this);
 
                     break;
             }
 
-            return base.냶(symbol, account);
+            return base.CreateBalanceCalculator(symbol, account);
         }
+#endif
 
         /// <summary>
         /// Refreshes the cross-rate cache by fetching the latest prices from the Bybit API for SPOT category.
@@ -1880,14 +1886,14 @@ namespace 낗
                 using var timeout = new CancellationTokenSource(TimeSpan.FromSeconds(30));
                 using var unite = CancellationTokenSource.CreateLinkedTokenSource(timeout.Token, token);
                 // A failed ticker request is only logged, and the cache keeps its previous prices.
-                BybitTickerLite[] tickers = tradingClient.GetTickers(BybitCategory.SPOT, unite.Token, out var message);
+                BybitTickerLite[] tickers = tradingClient.GetTickers(BybitCategory.Spot, unite.Token, out var message);
                 if (!string.IsNullOrEmpty(message))
                     Core.Instance.Loggers.Log(message, LoggingLevel.Error, a.k.냎());
 
                 foreach (BybitTickerLite ticker in tickers)
                 {
                     // Tickers without a last price or a known spot symbol are ignored.
-                    if (낒낛낛.SpotSymbols.낒(ticker.Symbol, out BybitSpotSymbol symbol) && ticker.LastPrice != null)
+                    if (SymbolManager.SpotSymbols.TryGetByBybitId(ticker.Symbol, out BybitSpotSymbol symbol) && ticker.LastPrice != null)
                         cache.ProcessPrice(symbol.BaseCurrency, symbol.QuoteCurrency, ticker.LastPrice.Value);
                 }
             }
@@ -1951,13 +1957,13 @@ namespace 낗
 
                 // The asset is pushed before the first balance for a coin id, so the terminal
                 // knows it before the balance arrives.
-                if (!walletBalances.낿(coin.Category, coin.Id, out BybitWalletCoinBalance existing) &&
-                    base.낿(낗냵.낿(coin), out MessageAsset asset))
+                if (!walletBalances.TryGet(coin.Category, coin.Id, out BybitWalletCoinBalance existing) &&
+                    base.TryConvertCoinToMessageAsset(BybitV5Extensions.GetTitle(coin), out MessageAsset asset))
                 {
                     PushMessage(asset);
                 }
 
-                walletBalances.낿(coin);
+                walletBalances.Add(coin);
                 if (TryConvert(coin, out MessageCryptoAssetBalances balance))
                     PushMessage(balance);
             }
@@ -1981,14 +1987,14 @@ namespace 낗
             {
                 // An open position is pushed only when it is new or differs from the stored copy,
                 // to avoid repeats.
-                if (!openPositions.낿(position.Category, position.Id, out BybitPosition tradePosition) || !tradePosition.Equals(position))
+                if (!openPositions.TryGet(position.Category, position.Id, out BybitPosition tradePosition) || !tradePosition.Equals(position))
                 {
-                    openPositions.낿(position);
+                    openPositions.Add(position);
                     if (TryConvert(position, out MessageOpenPosition message))
                         PushMessage(message);
                 }
             }
-            else if (openPositions.낿(position.Category, position.Id))
+            else if (openPositions.Remove(position.Category, position.Id))
             {
                 PushMessage(new MessageClosePosition() { PositionId = position.Id });
             }
@@ -2019,7 +2025,7 @@ namespace 낗
                     if (!TryConvert(order, out openOrder))
                         return;
 
-                    openOrders.낿(order);
+                    openOrders.Add(order);
                     orderHistory = new MessageOrderHistory(openOrder);
                     break;
 
@@ -2036,7 +2042,7 @@ namespace 낗
                     orderHistory = new MessageOrderHistory(message);
                     // Final statuses remove the order before the close message, so a snapshot
                     // taken afterwards no longer lists it.
-                    openOrders.낿(order.Category, order.Id);
+                    openOrders.Remove(order.Category, order.Id);
                     PushMessage(new MessageCloseOrder { OrderId = message.OrderId });
                     break;
                 }
@@ -2058,9 +2064,9 @@ namespace 낗
             if (string.IsNullOrEmpty(value))
                 return;
 
-            var mode = value == BybitPositionMode.MERGED_SINGLE_MODE.GetDescription()
-                ? BybitPositionMode.MERGED_SINGLE_MODE
-                : BybitPositionMode.BOTH_SIDES_MODE;
+            var mode = value == BybitPositionMode.OneWay.GetDescription()
+                ? BybitPositionMode.OneWay
+                : BybitPositionMode.Hedge;
 
             if (symbol.PositionMode == mode)
                 return;
@@ -2080,11 +2086,11 @@ namespace 낗
             if (position.PositionStatus != BybitPositionStatus.Normal)
                 return;
 
-            if (!낒낛낛.낿(position.Category, position.Symbol, out BybitSymbol symbol))
+            if (!SymbolManager.TryGetSymbol(position.Category, position.Symbol, out BybitSymbol symbol))
                 return;
 
             bool modeChanged = false;
-            BybitPositionMode? positionMode = 낗냵.낿(position.PositionIdx);
+            BybitPositionMode? positionMode = BybitV5Extensions.ToPositionMode(position.PositionIdx);
             if (symbol.PositionMode != positionMode)
             {
                 symbol.PositionMode = positionMode;
@@ -2098,9 +2104,9 @@ namespace 낗
             // account, and no change notice is sent.
             if (apiKeyInformation.IsUTAV2 || apiKeyInformation.IsUTAV1 && !symbol.IsInverse)
             {
-                symbol.MarginMode = apiKeyInformation.MarginMode == BybitUnifiedMarginMode.ISOLATED_MARGIN
-                    ? BybitMarginMode.ISOLATED_MARGIN
-                    : BybitMarginMode.CROSS_MARGIN;
+                symbol.MarginMode = apiKeyInformation.MarginMode == BybitUnifiedMarginMode.Isolated
+                    ? BybitMarginMode.Isolated
+                    : BybitMarginMode.Cross;
             }
             else if (symbol.MarginMode != position.MarginMode)
             {
@@ -2111,7 +2117,7 @@ namespace 낗
                         $"{a.k.낒냰()}{symbol.SymbolName}{a.k.낒냍()}{position.MarginMode.GetDescription()}{a.k.낒냉()}"));
             }
 
-            BybitLeverage leverage = symbol.MarginMode == BybitMarginMode.CROSS_MARGIN
+            BybitLeverage leverage = symbol.MarginMode == BybitMarginMode.Cross
                 ? symbol.CrossLeverage
                 : symbol.IsolatedLeverage;
 
@@ -2122,21 +2128,21 @@ namespace 낗
                 // hedge mode, common for one-way.
                 switch (position.PositionIdx)
                 {
-                    case BybitPositionIdx.SELL_SIDE_HEDGE:
+                    case BybitPositionIdx.SellSide:
                         if (leverage.Short != position.Leverage)
                         {
                             leverage.Short = position.Leverage;
                             leverageChanged = true;
                         }
                         break;
-                    case BybitPositionIdx.BUY_SIDE_HEDGE:
+                    case BybitPositionIdx.BuySide:
                         if (leverage.Long != position.Leverage)
                         {
                             leverage.Long = position.Leverage;
                             leverageChanged = true;
                         }
                         break;
-                    case BybitPositionIdx.ONE_WAY:
+                    case BybitPositionIdx.OneWay:
                         if (leverage.Common != position.Leverage)
                         {
                             leverage.Common = position.Leverage;
@@ -2147,11 +2153,11 @@ namespace 낗
             }
 
             if (leverageChanged && notify)
-                PushMessage(MessageDealTicket.CreateInfoDealTicket(낗냵.낒(position.PositionIdx),
+                PushMessage(MessageDealTicket.CreateInfoDealTicket(BybitV5Extensions.GetPositionIdxName(position.PositionIdx),
                     $"{a.k.낒넆()}{symbol.SymbolName}{a.k.낒냍()}{position.Leverage}{a.k.낒냉()}"));
 
             // The symbol is resent only on a change, so the editable fields show the new values.
-            if (notify && (modeChanged || leverageChanged) && 낿(symbol, out MessageSymbol symbolMessage))
+            if (notify && (modeChanged || leverageChanged) && TryConvertSymbolToMessageSymbol(symbol, out MessageSymbol symbolMessage))
                 PushMessage(symbolMessage);
         }
 
@@ -2227,16 +2233,16 @@ namespace 낗
         private IEnumerable<BybitCategory> GetAllowedCategories()
         {
             if (ClientSettings.UseSpot)
-                yield return BybitCategory.SPOT;
+                yield return BybitCategory.Spot;
 
             if (ClientSettings.UseInverse)
-                yield return BybitCategory.INVERSE;
+                yield return BybitCategory.Inverse;
 
             if (ClientSettings.UseLinear)
-                yield return BybitCategory.LINEAR;
+                yield return BybitCategory.Linear;
 
             if (AllowToTradeOptions)
-                yield return BybitCategory.OPTION;
+                yield return BybitCategory.Option;
         }
 
         /// <summary>
@@ -2244,7 +2250,7 @@ namespace 낗
         /// </summary>
         private IEnumerable<string> GetSettleCoins(bool includeInverse = true, bool includeLinear = true)
         {
-            List<string> settleCoins = 낒낛낛.FutureSymbols
+            List<string> settleCoins = SymbolManager.FutureSymbols
                 .Where(symbol => includeInverse && symbol.IsInverse || includeLinear && symbol.IsLinear)
                 .Select(symbol => symbol.SettleCoin)
                 .Distinct()
@@ -2258,26 +2264,26 @@ namespace 낗
             return settleCoins;
         }
 
-        public bool 낿(TradingPlatform.BusinessLayer.Symbol symbol, Asset asset, out double availableBalance)
+        public bool TryGetAssetValue(TradingPlatform.BusinessLayer.Symbol symbol, Asset asset, out double availableBalance)
         {
             availableBalance = 0;
-            if (!낿(symbol, out BybitSymbol bybitSymbol))
+            if (!TryGetBybitSymbol(symbol, out BybitSymbol bybitSymbol))
                 return false;
 
             bool checkBuffer = false;
             BybitAccountType accountType;
-            if (bybitSymbol.Type == BybitSymbolType.SPOT)
+            if (bybitSymbol.Type == BybitSymbolType.Spot)
             {
                 // Classic accounts keep spot in the spot wallet and derivatives in the inverse
                 // wallet. Inverse contracts always use the inverse wallet, and everything else
                 // uses the unified wallet.
-                accountType = apiKeyInformation.AccountType == BybitApiKeyAccountType.NORMAL
+                accountType = apiKeyInformation.AccountType == BybitApiKeyAccountType.Regular
                     ? BybitAccountType.SPOT
                     : BybitAccountType.UNIFIED;
             }
             else
             {
-                accountType = apiKeyInformation.AccountType == BybitApiKeyAccountType.NORMAL || bybitSymbol.IsInverse
+                accountType = apiKeyInformation.AccountType == BybitApiKeyAccountType.Regular || bybitSymbol.IsInverse
                     ? BybitAccountType.INVERSE
                     : BybitAccountType.UNIFIED;
 
@@ -2290,15 +2296,15 @@ namespace 낗
             {
                 double liquidityBufferStablecoin = 0;
                 double liquidityBufferVirtual = 0;
-                if (walletBalances.낿(accountType, a.k.낒냝(), out BybitWalletCoinBalance balanceStablecoin))
+                if (walletBalances.TryGet(accountType, a.k.낒냝(), out BybitWalletCoinBalance balanceStablecoin))
                     liquidityBufferStablecoin = balanceStablecoin.Available;
 
-                if (walletBalances.낿(accountType, a.k.낒넃(), out BybitWalletCoinBalance balanceVirtual))
+                if (walletBalances.TryGet(accountType, a.k.낒넃(), out BybitWalletCoinBalance balanceVirtual))
                     liquidityBufferVirtual = balanceVirtual.Available;
 
                 availableBalance = liquidityBufferStablecoin + liquidityBufferVirtual;
             }
-            else if (walletBalances.낿(accountType, asset.Id, out BybitWalletCoinBalance balance))
+            else if (walletBalances.TryGet(accountType, asset.Id, out BybitWalletCoinBalance balance))
             {
                 availableBalance = balance.Available;
             }
@@ -2315,8 +2321,8 @@ namespace 낗
         /// <summary>
         /// Attempts to obtain a BybitSymbol object for the terminal symbol.
         /// </summary>
-        public bool 낿(TradingPlatform.BusinessLayer.Symbol symbol, out BybitSymbol bybitSymbol)
-            => 낒낛낛.낿(symbol.Id, out bybitSymbol);
+        public bool TryGetBybitSymbol(TradingPlatform.BusinessLayer.Symbol symbol, out BybitSymbol bybitSymbol)
+            => SymbolManager.TryGetSymbol(symbol.Id, out bybitSymbol);
 
         /// <summary>
         /// Forces update all account coin balances.
@@ -2337,7 +2343,7 @@ namespace 낗
                     foreach (var coin in walletBalance.Coins)
                     {
                         coin.Category = accountType;
-                        walletBalances.낿(coin);
+                        walletBalances.Add(coin);
                     }
                 }
             }

@@ -4,6 +4,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 
 using BybitV5API.API;
+using BybitV5Vendor;
 
 namespace 낗 {
     internal static class OrderSettingsHelper {
@@ -31,7 +32,7 @@ namespace 낗 {
             var variableTick = parameters.Symbol.FindVariableTick(price);
             if (null != variableTick) {
                 tickSize = variableTick.TickSize;
-                precision = variableTick.Precision;
+                precision = variableTick.Precision ?? CoreMath.GetValuePrecision((decimal)tickSize);
             }
             // The activation price field below is shown only while this checkbox is ticked, so
             // both items have to be added together, checkbox first.
@@ -108,7 +109,7 @@ namespace 낗 {
                 case SymbolType.Crypto:
                     OrderSettingsHelper.AddPostOnly(settings);
                     // The margin checkbox is offered only when 낗냵.낿 returns true for the account.
-                    if (낗냵.낿(parameters.Account))
+                    if (BybitV5Extensions.IsNotRegularApiKeyAccount(parameters.Account))
                         OrderSettingsHelper.AddMarginOrder(settings);
                     OrderSettingsHelper.AddComment(settings);
                     break;
@@ -182,7 +183,7 @@ namespace 낗 {
 
             // Margin is offered only for Crypto symbols and only when 낗냵.낿 returns true for the
             // account.
-            if (SymbolType.Crypto == parameters.Symbol.SymbolType && 낗냵.낿(parameters.Account))
+            if (SymbolType.Crypto == parameters.Symbol.SymbolType && BybitV5Extensions.IsNotRegularApiKeyAccount(parameters.Account))
                 OrderSettingsHelper.AddMarginOrder(settings);
 
             OrderSettingsHelper.AddComment(settings);

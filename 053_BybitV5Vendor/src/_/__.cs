@@ -4,10 +4,12 @@ namespace 낗
     using BybitV5API.API;
     using BybitV5API.API.Models;
     using TradingPlatform.BusinessLayer;
+    using BybitV5Vendor;
 
+#if BALANCE_CALCULATORS // left out: the balance calculators need the order entry's calculator framework, which is not in the build; with them their order-cost figures (used only by the margin info left out in 낗냝)
     internal class BybitInverseMarginCalculator : BybitMarginCalculatorBase
     {
-        public BybitInverseMarginCalculator(낗넏 vendor) : base(vendor)
+        public BybitInverseMarginCalculator(ISymbolLookup vendor) : base(vendor)
         {
         }
 
@@ -78,7 +80,7 @@ namespace 낗
 
     internal class BybitLinearMarginCalculator : BybitMarginCalculatorBase
     {
-        public BybitLinearMarginCalculator(낗넏 vendor) : base(vendor)
+        public BybitLinearMarginCalculator(ISymbolLookup vendor) : base(vendor)
         {
         }
 
@@ -141,7 +143,7 @@ namespace 낗
 
     internal class BybitSpotCalculator : BybitCalculatorBase
     {
-        public BybitSpotCalculator(낗넏 vendor) : base(vendor)
+        public BybitSpotCalculator(ISymbolLookup vendor) : base(vendor)
         {
         }
 
@@ -188,7 +190,7 @@ namespace 낗
                 return null;
             }
 
-            if (vendor.낿(CurrentSymbol, BalanceAsset, out double balance))
+            if (vendor.TryGetAssetValue(CurrentSymbol, BalanceAsset, out double balance))
             {
                 return balance;
             }
@@ -329,7 +331,7 @@ namespace 낗
 
     internal abstract class BybitCalculatorBase : CryptoBalanceCalculator
     {
-        protected readonly 낗넏 vendor;
+        protected readonly ISymbolLookup vendor;
         private Symbol currentSymbol;
         private CryptoAccount currentAccount;
         private BybitSymbol bybitSymbol;
@@ -362,7 +364,7 @@ namespace 낗
                 if (currentSymbol != null)
                 {
                     currentSymbol.Updated += OnSymbolUpdated;
-                    if (vendor.낿(CurrentSymbol, out BybitSymbol symbol))
+                    if (vendor.TryGetBybitSymbol(CurrentSymbol, out BybitSymbol symbol))
                     {
                         BybitSymbol = symbol;
                     }
@@ -422,7 +424,7 @@ namespace 낗
         }
 
         public BybitCalculatorBase(
-          낗넏 vendor)
+          ISymbolLookup vendor)
         {
             this.vendor = vendor;
         }
@@ -482,7 +484,7 @@ namespace 낗
         protected abstract double CalculateMaxOrderSize(BybitSymbol symbol, ref double balance, ref double leverage, ref double price);
 
         public BybitMarginCalculatorBase(
-          낗넏 vendor) : base(vendor)
+          ISymbolLookup vendor) : base(vendor)
         {
         }
 
@@ -583,7 +585,7 @@ namespace 낗
                 return null;
             }
 
-            if (vendor.낿(CurrentSymbol, BalanceAsset, out double balance))
+            if (vendor.TryGetAssetValue(CurrentSymbol, BalanceAsset, out double balance))
             {
                 return balance;
             }
@@ -762,6 +764,7 @@ namespace 낗
               .ToString();
         }
     }
+#endif
     
     internal class BybitLimitOrderType : LimitOrderType
     {
@@ -774,7 +777,7 @@ namespace 낗
 
         public override System.Collections.Generic.IList<SettingItem> GetOrderSettings(
           OrderRequestParameters parameters,
-          TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+          FormatSettings formatSettings)
         {
             System.Collections.Generic.IList<SettingItem> settings =
               base.GetOrderSettings(parameters, formatSettings);
@@ -787,31 +790,31 @@ namespace 낗
             {
                 case SymbolType.Crypto:
 
-                    낗냟.낒(settings, false);
+                    OrderSettingsHelper.AddPostOnly(settings, false);
 
                     // This setting is added only for accounts the vendor check accepts.
-                    if (낗냵.낿(parameters.Account))
+                    if (BybitV5Extensions.IsNotRegularApiKeyAccount(parameters.Account))
                     {
-                        낗냟.넌(settings, false);
+                        OrderSettingsHelper.AddMarginOrder(settings, false);
                     }
 
-                    낗냟.낿(settings, null, 0);
+                    OrderSettingsHelper.AddComment(settings, null, 0);
                     break;
                 case SymbolType.Futures:
                 case SymbolType.Swap:
-                    낗냟.낿(settings, BybitTpSlTriggerType.Mark);
-                    낗냟.낒(settings, BybitTpSlTriggerType.Mark);
+                    OrderSettingsHelper.AddSlTriggerPrice(settings, BybitTpSlTriggerType.MarkPrice);
+                    OrderSettingsHelper.AddTpTriggerPrice(settings, BybitTpSlTriggerType.MarkPrice);
                     if (isNewOrder)
                     {
-                        낗냟.낒(settings, false);
-                        낗냟.낿(settings, false);
-                        낗냟.낿(settings, null, 0);
+                        OrderSettingsHelper.AddPostOnly(settings, false);
+                        OrderSettingsHelper.AddReduceOnly(settings, false);
+                        OrderSettingsHelper.AddComment(settings, null, 0);
                     }
                     break;
                 default:
                     if (isNewOrder)
                     {
-                        낗냟.낿(settings, null, 0);
+                        OrderSettingsHelper.AddComment(settings, null, 0);
                     }
                     break;
             }
@@ -828,7 +831,7 @@ namespace 낗
 
         public override System.Collections.Generic.IList<SettingItem> GetOrderSettings(
           OrderRequestParameters parameters,
-          TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+          FormatSettings formatSettings)
         {
             System.Collections.Generic.IList<SettingItem> settings =
               base.GetOrderSettings(parameters, formatSettings);
@@ -839,11 +842,11 @@ namespace 낗
             {
                 case SymbolType.Futures:
                 case SymbolType.Swap:
-                    낗냟.낿(settings, BybitTpSlTriggerType.Mark);
-                    낗냟.낒(settings, BybitTpSlTriggerType.Mark);
+                    OrderSettingsHelper.AddSlTriggerPrice(settings, BybitTpSlTriggerType.MarkPrice);
+                    OrderSettingsHelper.AddTpTriggerPrice(settings, BybitTpSlTriggerType.MarkPrice);
                     if (isNewOrder)
                     {
-                        낗냟.낿(settings, false);
+                        OrderSettingsHelper.AddReduceOnly(settings, false);
                     }
                     break;
             }
@@ -855,13 +858,13 @@ namespace 낗
                 switch (parameters.Symbol.SymbolType)
                 {
                     case SymbolType.Crypto:
-                        if (낗냵.낿(parameters.Account))
+                        if (BybitV5Extensions.IsNotRegularApiKeyAccount(parameters.Account))
                         {
-                            낗냟.넌(settings, false);
+                            OrderSettingsHelper.AddMarginOrder(settings, false);
                         }
                         break;
                 }
-                낗냟.낿(settings, null, 0);
+                OrderSettingsHelper.AddComment(settings, null, 0);
             }
             return settings;
         }

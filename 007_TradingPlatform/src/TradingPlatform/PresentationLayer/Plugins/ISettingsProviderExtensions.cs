@@ -16,9 +16,9 @@ public static class ISettingsProviderExtensions
     {
         // The cast throws if the setting value is null or not a bool. The as cast yields null when
         // the stored symbol has another type.
-        return !(bool)settingsProvider.GetSettingValue(nameof(ISettingsProvider.IsDefaultSymbolEnable)) 
+        return !(bool)settingsProvider.GetSettingValue("IsDefaultSymbolEnable") 
             ? null 
-            : settingsProvider.GetSettingValue(nameof(ISettingsProvider.Symbol)) as Symbol;
+            : settingsProvider.GetSettingValue("Symbol") as Symbol;
     }
     /// <summary>
     /// Get default account
@@ -26,9 +26,9 @@ public static class ISettingsProviderExtensions
     /// <returns>Object <see cref="Account"/> if default account enable or else <c>null</c></returns>
     public static Account GetDefaultAccount(this ISettingsProvider settingsProvider)
     {
-        return !(bool)settingsProvider.GetSettingValue(nameof(ISettingsProvider.IsDefaultAccountEnable)) 
+        return !(bool)settingsProvider.GetSettingValue("IsDefaultAccountEnable") 
             ? null 
-            : settingsProvider.GetSettingValue(nameof(ISettingsProvider.Account)) as Account;
+            : settingsProvider.GetSettingValue("Account") as Account;
     }
 
     /// <summary>

@@ -589,7 +589,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         {
             // Timer-driven titles are rebuilt only when their text has changed since the last
             // tick, so the HTML is not rewritten every tick.
-            if (this.CustomPluginTitle != null && this.CustomPluginTitle.UpdateType == CustomPluginTitleUpdateType.OnTimer)
+            if (this.CustomPluginTitle != null && this.CustomPluginTitle.UpdateType == ICustomPluginTitleUpdateType.OnTimer)
             {
                 string text = this.CustomPluginTitle.Text;
                 if (text != m_lastCustomTitleText)
@@ -1955,7 +1955,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
             string windowText = titleBuilder.ToString();
             if (this.CustomPluginTitle != null)
             {
-                if (this.CustomPluginTitle.Type == CustomPluginTitleType.Suffix)
+                if (this.CustomPluginTitle.Type == ICustomPluginTitleType.Suffix)
                 {
                     titleBuilder.Append(this.CustomPluginTitle.Text);
                 }

@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     /// A string-keyed bag of parameters used to open windows. The constants below are the key names
     /// shared by the code that sets and reads them.
     /// </summary>
-    public class PluginParameters : Dictionary<string, object>
+    public partial class PluginParameters : Dictionary<string, object>
     {
         public const string PARAMETER = "PARAMETER";
         public const string PARAMETER2 = "PARAMETER2";

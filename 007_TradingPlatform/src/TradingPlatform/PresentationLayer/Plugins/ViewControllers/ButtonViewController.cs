@@ -171,9 +171,9 @@ public class ButtonViewController : ViewController
 	}
 	protected override void SubscribeEvents()
 	{
-		BindedObject.AddEventHandler(MainElementId, "click", OnClickInternal, @async: true);
-		BindedObject.AddEventHandler(MainElementId, "mouseenter", OnMouseLeave, @async: true);
-		BindedObject.AddEventHandler(MainElementId, "mouseleave", OnMouseEnter, @async: true);
+		BindedObject.AddEventHandler(MainElementId, "click", OnClickInternal, true);
+		BindedObject.AddEventHandler(MainElementId, "mouseenter", OnMouseLeave, true);
+		BindedObject.AddEventHandler(MainElementId, "mouseleave", OnMouseEnter, true);
 	}
 	protected override void UnsubscribeEvents()
 	{

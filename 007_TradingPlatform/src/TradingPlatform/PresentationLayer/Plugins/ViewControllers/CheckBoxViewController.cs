@@ -108,7 +108,7 @@ public class CheckBoxViewController : ViewController
 	}
 	protected override void SubscribeEvents()
 	{
-		BindedObject.AddEventHandler(ValueId, "change", OnChange, @async: true);
+		BindedObject.AddEventHandler(ValueId, "change", OnChange, true);
 	}
 	protected override void UnsubscribeEvents()
 	{

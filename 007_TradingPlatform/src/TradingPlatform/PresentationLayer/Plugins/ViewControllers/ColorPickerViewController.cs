@@ -96,7 +96,7 @@ public class ColorPickerViewController : ViewController
 	protected override void SubscribeEvents()
 	{
 		button.Click += OnClick;
-		BindedObject.AddEventHandler(imageId, "click", OnClick, @async: true);
+		BindedObject.AddEventHandler(imageId, "click", OnClick, true);
 	}
 	protected override void UnsubscribeEvents()
 	{

@@ -16,9 +16,9 @@ public class ComboBoxViewController : DropDownViewController
 	protected override void SubscribeEvents()
 	{
 		base.SubscribeEvents();
-		BindedObject.AddEventHandler(ValueId, "input", OnFinalTextChanged, @async: true);
-		BindedObject.AddEventHandler(ValueId, "change", OnTextChanged, @async: true);
-		BindedObject.AddEventHandler(ValueId, "focus", OnFocus, @async: true);
+		BindedObject.AddEventHandler(ValueId, "input", OnFinalTextChanged, true);
+		BindedObject.AddEventHandler(ValueId, "change", OnTextChanged, true);
+		BindedObject.AddEventHandler(ValueId, "focus", OnFocus, true);
 	}
 	protected override void UnsubscribeEvents()
 	{

@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// HTML; clicking the button opens the DropDownMenu plugin below the control with the current
     /// items.
     /// </summary>
-    public class DropDownViewController : ViewController
+    public partial class DropDownViewController : ViewController
     {
         #region Properties
 

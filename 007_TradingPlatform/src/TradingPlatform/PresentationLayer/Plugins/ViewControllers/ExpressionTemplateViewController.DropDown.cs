@@ -50,7 +50,7 @@ internal class ButtonTemplateViewController : TemplateViewController
     public ButtonTemplateViewController(IHtmlBindable bindedObject, String templateName, String parentId = null)
         : base(bindedObject, templateName, parentId)
     {
-        button = new ButtonViewController(bindedObject, ElementId + ﾠ.g.qf.너냠());
+        button = new ButtonViewController(bindedObject, ElementId + global::g.qf.너냠());
     }
 
     protected override void OnInitialize()

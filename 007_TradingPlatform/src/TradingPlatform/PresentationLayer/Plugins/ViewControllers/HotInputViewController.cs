@@ -1,6 +1,6 @@
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 {
-    public class HotInputViewController : ButtonViewController
+    public partial class HotInputViewController : ButtonViewController
     {
         public string DefaultTitle { get; set; } = "Select order type..";
         private string title;

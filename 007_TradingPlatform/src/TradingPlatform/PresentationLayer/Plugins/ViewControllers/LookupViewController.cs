@@ -80,7 +80,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             base.UpdateVisibility();
             // Hiding collapses the whole element, and the label's visibility is set separately to
             // match.
-            BindedObject.UpdateHtml(ElementId, Visible ? HtmlAction.Show : HtmlAction.Collapse, display: true);
+            BindedObject.UpdateHtml(ElementId, Visible ? HtmlAction.Show : HtmlAction.Collapse, true);
             BindedObject.UpdateHtml(LabelId, HtmlAction.SetVisible, Visible.ToString());
         }
 

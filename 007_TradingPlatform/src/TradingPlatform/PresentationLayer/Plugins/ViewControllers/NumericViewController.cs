@@ -252,18 +252,18 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 
         protected override void SubscribeEvents()
         {
-            BindedObject.AddEventHandler(ValueId, Resources.changeEvent, OnChange, postpone: true);
-            BindedObject.AddEventHandler(ValueId, Resources.inputEvent, OnInput, postpone: true);
-            BindedObject.AddEventHandler(ValueId, Resources.keyDownEvent, OnMouseWheel, postpone: true);
-            BindedObject.AddEventHandler(dimensionId, Resources.keyDownEvent, OnMouseWheel, postpone: true);
-            BindedObject.AddEventHandler(alertId, Resources.keyDownEvent, OnMouseWheel, postpone: true);
-            BindedObject.AddEventHandler(ValueId, Resources.blurEvent, OnBlur, postpone: true);
-            BindedObject.AddEventHandler(ValueId, Resources.clickEvent, OnKeyDown, postpone: true);
-            BindedObject.AddEventHandler(dimensionId, Resources.mouseDownEvent, ArrowMouseDown, postpone: true);
-            BindedObject.AddEventHandler(alertId, Resources.mouseDownEvent, ArrowMouseUp, postpone: true);
-            BindedObject.AddEventHandler(dimensionId, Resources.mouseUpEvent, ArrowMouseDown, postpone: true);
-            BindedObject.AddEventHandler(alertId, Resources.mouseUpEvent, ArrowMouseUp, postpone: true);
-            BindedObject.AddEventHandler(ValueId, Resources.copyEvent, OnClick, postpone: true);
+            BindedObject.AddEventHandler(ValueId, Resources.changeEvent, OnChange, true);
+            BindedObject.AddEventHandler(ValueId, Resources.inputEvent, OnInput, true);
+            BindedObject.AddEventHandler(ValueId, Resources.keyDownEvent, OnMouseWheel, true);
+            BindedObject.AddEventHandler(dimensionId, Resources.keyDownEvent, OnMouseWheel, true);
+            BindedObject.AddEventHandler(alertId, Resources.keyDownEvent, OnMouseWheel, true);
+            BindedObject.AddEventHandler(ValueId, Resources.blurEvent, OnBlur, true);
+            BindedObject.AddEventHandler(ValueId, Resources.clickEvent, OnKeyDown, true);
+            BindedObject.AddEventHandler(dimensionId, Resources.mouseDownEvent, ArrowMouseDown, true);
+            BindedObject.AddEventHandler(alertId, Resources.mouseDownEvent, ArrowMouseUp, true);
+            BindedObject.AddEventHandler(dimensionId, Resources.mouseUpEvent, ArrowMouseDown, true);
+            BindedObject.AddEventHandler(alertId, Resources.mouseUpEvent, ArrowMouseUp, true);
+            BindedObject.AddEventHandler(ValueId, Resources.copyEvent, OnClick, true);
         }
 
         protected override void UnsubscribeEvents()

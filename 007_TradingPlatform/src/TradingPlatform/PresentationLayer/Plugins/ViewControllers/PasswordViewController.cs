@@ -116,7 +116,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         }
 
         public PasswordViewController(IHtmlBindable bindedObject, string elementId)
-            : base(bindedObject, elementId, visible: false)
+            : base(bindedObject, elementId, false)
         {
             checkboxId = ElementId + Resources.passwordSavePasswordSuffix;
             iconId = ElementId + Resources.passwordIconSuffix;
@@ -148,9 +148,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         protected override void SubscribeEvents()
         {
             base.SubscribeEvents();
-            BindedObject.AddEventHandler(checkboxId, Resources.changeEvent, OnSavePassword, postpone: true);
-            BindedObject.AddEventHandler(iconId, Resources.clickEvent, Reset, postpone: true);
-            BindedObject.AddEventHandler(infoId, Resources.changeEvent, ViewPassword_OnChange, postpone: true);
+            BindedObject.AddEventHandler(checkboxId, Resources.changeEvent, OnSavePassword, true);
+            BindedObject.AddEventHandler(iconId, Resources.clickEvent, Reset, true);
+            BindedObject.AddEventHandler(infoId, Resources.changeEvent, ViewPassword_OnChange, true);
         }
 
         protected override void UnsubscribeEvents()

@@ -38,7 +38,7 @@ public sealed class RadioButtonSwitcherViewController : ViewController {
 				// Items are matched by value comparison rather than reference, so an equal
 				// SelectItem from another list still checks its button.
 				RadioButtonViewController radioButtonViewController = _radioButtons?.FirstOrDefault(x => x.Tag is SelectItem selectItem &&
-				  selectItem.Value.CompareTo(value.Value) == 0);
+				  ((IComparable)selectItem.Value).CompareTo(value.Value) == 0);
 				if (radioButtonViewController != null)
 					radioButtonViewController.Checked = true;
 			}

@@ -39,24 +39,24 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             
             // The localized label binding is stored in LabelBinding so the base class can refer to
             // it later.
-            LabelBinding = this.Bind(numberRangeViewController, nameof(NumberRangeViewController.Label), nameof(NumberRangeViewController.LabelKey)).WithConvertor(new StringToLocalizedStringConverter()).ApplyValue();
+            LabelBinding = this.Bind(numberRangeViewController, nameof(NumberRangeViewController.Label), nameof(SettingItem.Text)).WithConvertor(new StringToLocalizedStringConverter()).ApplyValue();
             
             // One converter instance is shared by Value, ValueMin and ValueMax so all three
             // convert between T and decimal the same way.
             var valueConverter = GetInternalValueConverter();
             this.Bind(numberRangeViewController, nameof(NumberRangeViewController.Value)).WithConvertor(valueConverter).ApplyValue();
-            this.Bind(numberRangeViewController, nameof(NumberRangeViewController.ValueMin)).WithConvertor(valueConverter).ApplyValue();
-            this.Bind(numberRangeViewController, nameof(NumberRangeViewController.ValueMax)).WithConvertor(valueConverter).ApplyValue();
+            this.Bind(numberRangeViewController, nameof(NumberRangeViewController.Minimum)).WithConvertor(valueConverter).ApplyValue();
+            this.Bind(numberRangeViewController, nameof(NumberRangeViewController.Maximum)).WithConvertor(valueConverter).ApplyValue();
             
             // Decimal scale only matters for fractional values, so it is bound only when T is
             // double.
             if (typeof(T) == typeof(double))
-                this.Bind(numberRangeViewController, nameof(NumberRangeViewController.ValuesDecimalScale)).ApplyValue();
+                this.Bind(numberRangeViewController, "ValuesDecimalScale").ApplyValue();
             
-            this.Bind(numberRangeViewController, nameof(NumberRangeViewController.ValuesRange)).WithConvertor(GetRangeConverter()).ApplyValue();
+            this.Bind(numberRangeViewController, "ValuesRange").WithConvertor(GetRangeConverter()).ApplyValue();
             
-            this.Bind(numberRangeViewController, nameof(NumberRangeViewController.Multiplier)).ApplyValue();
-            this.Bind(numberRangeViewController, nameof(NumberRangeViewController.MultiplierMax)).ApplyValue();
+            this.Bind(numberRangeViewController, "Multiplier").ApplyValue();
+            this.Bind(numberRangeViewController, "MultiplierMax").ApplyValue();
         }
         
         protected override void SubscribeEvents()

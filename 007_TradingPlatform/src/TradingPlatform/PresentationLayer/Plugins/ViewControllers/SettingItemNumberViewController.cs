@@ -41,20 +41,20 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             
             // The label binding uses NumberRangeViewController member names; this binds only if
             // NumericViewController exposes members with the same names.
-            LabelBinding = this.Bind(numericViewController, nameof(NumberRangeViewController.Label), nameof(NumberRangeViewController.LabelKey)).WithConvertor(new StringToLocalizedStringConverter()).ApplyValue();
+            LabelBinding = this.Bind(numericViewController, nameof(NumberRangeViewController.Label), nameof(SettingItem.Text)).WithConvertor(new StringToLocalizedStringConverter()).ApplyValue();
             this.Bind(numericViewController, nameof(NumericViewController.Value)).WithConvertor(valueConverter).ApplyValue();
-            this.Bind(numericViewController, nameof(NumericViewController.ValueMin)).WithConvertor(valueConverter).ApplyValue();
-            this.Bind(numericViewController, nameof(NumericViewController.ValueMax)).WithConvertor(valueConverter).ApplyValue();
+            this.Bind(numericViewController, nameof(NumericViewController.Minimum)).WithConvertor(valueConverter).ApplyValue();
+            this.Bind(numericViewController, nameof(NumericViewController.Maximum)).WithConvertor(valueConverter).ApplyValue();
             
             if (typeof(T) == typeof(double))
-                this.Bind(numericViewController, nameof(NumericViewController.DecimalScale)).ApplyValue();
+                this.Bind(numericViewController, nameof(NumericViewController.DecimalPlaces)).ApplyValue();
             
             this.Bind(numericViewController, nameof(NumericViewController.Increment)).ApplyValue();
             // The multiplier update is filtered so a GUI-driven setting change does not overwrite
             // the box while the user is typing in it.
-            this.Bind(numericViewController, nameof(NumericViewController.Multiplier)).WithConvertor(valueConverter).WithPredicate(SettingItemNumberUpdateFilter).ApplyValue();
-            this.Bind(numericViewController, nameof(NumericViewController.MultiplierMax)).ApplyValue();
-            this.Bind(numericViewController, nameof(NumericViewController.FormatThousands)).ApplyValue();
+            this.Bind(numericViewController, "Multiplier").WithConvertor(valueConverter).WithPredicate(SettingItemNumberUpdateFilter).ApplyValue();
+            this.Bind(numericViewController, "MultiplierMax").ApplyValue();
+            this.Bind(numericViewController, "FormatThousands").ApplyValue();
         }
         
         /// <summary>

@@ -30,9 +30,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         {
             base.BindContext();
             
-            LabelBinding = this.Bind(this.periodViewController, nameof(SettingItemViewController.Label), nameof(SettingItemViewController.LabelKey)).WithConvertor(new StringToLocalizedStringConverter()).ApplyValue();
+            LabelBinding = this.Bind(this.periodViewController, nameof(PeriodViewController.Label), nameof(SettingItem.Text)).WithConvertor(new StringToLocalizedStringConverter()).ApplyValue();
             // Value is bound under the name Type on this side.
-            this.Bind(this.periodViewController, nameof(PeriodViewController.Value), nameof(PeriodViewController.Type)).ApplyValue();
+            this.Bind(this.periodViewController, "Value", "Type").ApplyValue();
         }
         
         protected override void OnPopulate()

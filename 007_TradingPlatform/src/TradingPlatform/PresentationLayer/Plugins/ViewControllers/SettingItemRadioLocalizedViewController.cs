@@ -42,12 +42,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         protected override void BindContext()
         {
             base.BindContext();
-            this.Bind(this.radioButtonSwitcherViewController, x => x.Items, x => x.Items)
+            this.Bind(this.radioButtonSwitcherViewController, "Items", "Items")
                 .ApplyValue();
 
             // The selection is bound two-way: the model's Value drives SelectedItem, and the
             // user's choice writes back.
-            this.Bind(this.radioButtonSwitcherViewController, x => x.SelectedItem, x => x.Value, x => x.SelectedItem)
+            this.Bind(this.radioButtonSwitcherViewController, "SelectedItem", "Value")
                 .ApplyValue();
         }
 

@@ -34,17 +34,17 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         {
             base.BindContext();
             // The label binding is kept in LabelBinding, so the base class can work with it later.
-            this.LabelBinding = this.Bind(this.comboBoxController, x => x.LocalizedText, x => x.Text)
+            this.LabelBinding = this.Bind(this.comboBoxController, "LocalizedText", "Text")
                 .WithConvertor(new StringToLocalizedStringConverter())
                 .ApplyValue();
 
-            this.Bind(this.comboBoxController, x => x.Items, x => x.Items)
+            this.Bind(this.comboBoxController, "Items", "Items")
                 .WithConvertor(this.StringCollectionToItemCollectionConverter())
                 .ApplyValue();
 
             // The selection is bound two-way through StringToItemConverter, so the model value and
             // the selected item stay in step.
-            this.Bind(this.comboBoxController, x => x.SelectedItem, x => x.Value, x => x.SelectedItem)
+            this.Bind(this.comboBoxController, "SelectedItem", "Value")
                 .WithConvertor(this.StringToItemConverter())
                 .ApplyValue();
         }

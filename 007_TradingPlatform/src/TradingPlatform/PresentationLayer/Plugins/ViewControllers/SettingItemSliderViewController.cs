@@ -29,20 +29,20 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             if (this.SettingItem.Name == GetTemplateId(nameof(SettingItemSliderViewController)))
             {
                 var convertor = new ToModelConvertor();
-                this.Bind(this.sliderViewController, x => x.Value, x => x.Value)
+                this.Bind(this.sliderViewController, "Value", "Value")
                     .WithConvertor(convertor)
                     .ApplyValue();
 
-                this.Bind(this.sliderViewController, x => x.LocalText, x => x.Text, x => x.LocalText)
+                this.Bind(this.sliderViewController, "LocalText", "Text")
                     .WithConvertor(convertor)
                     .ApplyValue();
             }
             else
             {
-                this.Bind(this.sliderViewController, x => x.Value, x => x.Value)
+                this.Bind(this.sliderViewController, "Value", "Value")
                     .ApplyValue();
 
-                this.Bind(this.sliderViewController, x => x.LocalText, x => x.Text, x => x.LocalText)
+                this.Bind(this.sliderViewController, "LocalText", "Text")
                     .ApplyValue();
             }
         }

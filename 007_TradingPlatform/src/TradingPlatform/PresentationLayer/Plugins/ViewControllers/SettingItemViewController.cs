@@ -9,7 +9,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// <summary>
     /// Represents abstract setting item view controller
     /// </summary>
-    public abstract class SettingItemViewController : TemplateViewController
+    public abstract partial class SettingItemViewController : TemplateViewController
     {
         #region Fields
 
@@ -52,16 +52,16 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                 switch (settingItem.Type)
                 {
                     case SettingItemType.String:
-                        result = new SettingItemComboBoxViewController(bindedObject, settingItem, parentId);
+                        result = new SettingItemStringViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.Symbol:
-                        result = new SettingItemSymbolLookupViewController(bindedObject, settingItem, parentId);
+                        result = new SettingItemSymbolViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.SecretText:
-                        result = new SettingItemSecretTextViewController(bindedObject, settingItem, parentId);
+                        result = new SettingItemPasswordViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.Long:
-                        result = new SettingItemLongViewController(bindedObject, settingItem, parentId);
+                        result = new SettingItemNumberViewController<long>(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.Selector:
                         result = new SettingItemSelectorViewController(bindedObject, settingItem, parentId);
@@ -75,120 +75,178 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     case SettingItemType.ILong:
                         result = new SettingItemNumberViewController<long>(bindedObject, settingItem, parentId);
                         break;
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.NullableDateTime:
                         result = new SettingItemNullableDateTimeViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
                     case SettingItemType.FileLookup:
-                        result = new SettingItemFileOpenDialogViewController(bindedObject, settingItem, g.qf.냞낙(), parentId);
+                        result = new SettingItemFileViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.FolderLookup:
-                        result = new SettingItemFileOpenDialogViewController(bindedObject, settingItem, g.qf.냞낗(), parentId);
+                        result = new SettingItemFileViewController(bindedObject, settingItem, parentId);
                         break;
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.TimeSpan:
                         result = new SettingItemTimeSpanViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.ResetTimeSpan:
                         result = new SettingItemResetTimeSpanViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
                     case SettingItemType.Radio:
                         result = new SettingItemRadioLocalizedViewController(bindedObject, settingItem, parentId);
                         break;
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.RSS:
                         result = new SettingItemRSSViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Account:
                         result = new SettingItemAccountViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.DateTime:
                         result = new SettingItemDateTimeViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.IndicatorComboBox:
                         result = new SettingItemIndicatorComboBoxViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.SettingItemIndicatorMultipleComboBox:
                         result = new SettingItemIndicatorMultipleComboBoxViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.WeekDayList:
                         result = new SettingItemWeekDayListViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Condition:
                         result = new SettingItems.SettingItemConditionViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Alert:
                         result = new SettingItemAlertDataViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
                     case SettingItemType.Color:
                         result = new SettingItemColorViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.Boolean:
-                        result = new SettingItemCheckboxViewController(bindedObject, settingItem, parentId);
+                        result = new Settings.SettingItemCheckBoxViewController(bindedObject, settingItem, GetTemplateId(nameof(Settings.SettingItemCheckBoxViewController)), parentId);
                         break;
                     case SettingItemType.Symbols:
                         result = new SettingItemSymbolViewController(bindedObject, settingItem, parentId);
                         break;
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.MultipleFilePath:
                         result = new SettingItemMultipleFilePathViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.ResetTimeFrame:
                         result = new SettingItemResetTimeFrameViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
                     case SettingItemType.LineOptions:
                         result = new SettingItemLineOptionsViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.TimeZone:
                         result = new SettingItemTimeZoneViewController(bindedObject, settingItem, parentId);
                         break;
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.FibonacciLevelOptions:
                         result = new SettingItemFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId, g.qf.냞냕());
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.IxvevioFibonacciLevelOptions:
                         result = new SettingItemIxvevioFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Point:
                         result = new SettingItemPointViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.DrawingTimeFrameVisibilityItem:
                         result = new SettingItemDrawingTimeFrameVisibilityViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
                     case SettingItemType.LocalBoolean:
                         result = new SettingItemBooleanLocalizedViewController(bindedObject, settingItem, parentId);
                         break;
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.OAuthButton:
                         result = new SettingItemOAuthViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.NullableInt:
                         result = new SettingItemNullableIntViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.ClusterColoringLevelsCollection:
                         result = new SettingItemClusterColoringLevelsViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.KeyValue:
                         result = new SettingItemKeyValueViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.QuestradeButton:
                         result = new SettingItemQuestradeButtonViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.TDAmeritradeButton:
                         result = new SettingItemTDAmeritradeButtonViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.EtradeButton:
                         result = new SettingItemEtradeButtonViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.CopyButton:
                         result = new SettingItemCopyButtonViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.IBKRButton:
                         result = new SettingItemIBKRButtonViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Condition2:
                         result = new Condition.SettingItemConditionViewController(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.IntList:
                         result = new SettingItemNumberListViewController<int>(bindedObject, settingItem, parentId);
                         break;
+#endif
+#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.DoubleList:
                         result = new SettingItemNumberListViewController<double>(bindedObject, settingItem, parentId);
                         break;
+#endif
                     // The Custom type has no built-in editor. It asks the factory a second time,
                     // after the first call has already returned null, so the result here may also
                     // be null.

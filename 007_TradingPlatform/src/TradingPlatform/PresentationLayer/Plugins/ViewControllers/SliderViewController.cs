@@ -6,7 +6,7 @@ using TradingPlatform.BusinessLayer.DataBinding;
 
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 {
-    public class SliderViewController : ViewController
+    public partial class SliderViewController : ViewController
     {
         private readonly string plateId;
         private readonly string sliderId;

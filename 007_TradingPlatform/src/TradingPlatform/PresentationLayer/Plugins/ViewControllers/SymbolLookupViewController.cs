@@ -13,7 +13,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// <summary>
     /// Represents a class for selecting a trading symbol.
     /// </summary>
-    public sealed class SymbolLookupViewController : LookupViewController
+    public sealed partial class SymbolLookupViewController : LookupViewController
     {
         private readonly string connectionTextId;
         private readonly string buttonId;

@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// Provides basic implementation of the view controller that
     /// inserts its own template into the DOM on initialization.
     /// </summary>
-    public abstract class TemplateViewController : ViewController, ILocalizable
+    public abstract partial class TemplateViewController : ViewController, ILocalizable
     {
         /// <summary>
         /// The name of the HTML template to insert into the DOM.
@@ -34,7 +34,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         /// <param name="templateName"></param>
         /// <param name="parentId"></param>
         protected TemplateViewController(IHtmlBindable bindedObject, string templateName, string parentId)
-            : base(bindedObject)
+            : base(bindedObject, templateName + "_" + System.Threading.Interlocked.Increment(ref instanceId))
         {
             this.templateName = templateName;
             this.ParentId = parentId;

@@ -90,10 +90,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             // With triggerOnInput the text updates on every keystroke. Otherwise it updates only
             // on change, after commit. Unsubscribe must use the same event choice, and does, since
             // the flag is readonly.
-            this.BindedObject.AddEventHandler(this.ValueId, this.triggerOnInput ? BrowserEvents.Input : BrowserEvents.Change, this.TextChanged, producesIncomingMessage: true, BrowserEventsData.Text);
-            this.BindedObject.AddEventHandler(this.ValueId, BrowserEvents.Focus, this.OnFocus, producesIncomingMessage: true, BrowserEventsData.Text);
-            this.BindedObject.AddEventHandler(this.ValueId, BrowserEvents.Blur, this.OnBlur, producesIncomingMessage: true, BrowserEventsData.Text);
-            this.BindedObject.AddEventHandler(this.ValueId, BrowserEvents.FocusOut, this.OnBlur, producesIncomingMessage: true, BrowserEventsData.Text);
+            this.BindedObject.AddEventHandler(this.ValueId, this.triggerOnInput ? BrowserEvents.Input : BrowserEvents.Change, this.TextChanged, true, BrowserEventsData.Text);
+            this.BindedObject.AddEventHandler(this.ValueId, BrowserEvents.Focus, this.OnFocus, true, BrowserEventsData.Text);
+            this.BindedObject.AddEventHandler(this.ValueId, BrowserEvents.Blur, this.OnBlur, true, BrowserEventsData.Text);
+            this.BindedObject.AddEventHandler(this.ValueId, BrowserEvents.FocusOut, this.OnBlur, true, BrowserEventsData.Text);
         }
 
         private void OnFocus(string arg1, object arg2)

@@ -18,7 +18,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// <summary>
     /// Base controller for one page element. Equality and hashing go by ElementId alone.
     /// </summary>
-    public class ViewController : BindableView, ICommandBindableEntity, IEquatable<ViewController>
+    public partial class ViewController : BindableView, ICommandBindableEntity, IEquatable<ViewController>
     {
         public const string CLASS_NONE = "none";
         protected const string CLASS_DISABLED = "disabled";

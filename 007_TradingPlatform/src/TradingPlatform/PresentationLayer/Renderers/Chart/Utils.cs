@@ -343,31 +343,31 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             if(Utils.IsAbbreviateVolumes || (IsAbbreviateVolumes != null && IsAbbreviateVolumes.Value)) 
             {
-                var unit = Resources.Strings.EmptyChar;
+                var unit = Plugins.Resources.Strings.EmptyChar;
                 if (Math.Abs(volume) >= 1e12)
                 {
                     volume = volume / 1e12;
-                    unit = Resources.Strings.T;
+                    unit = Plugins.Resources.Strings.T;
                 }
                 else if (Math.Abs(volume) >= 1e9)
                 {
                     volume = volume / 1e9;
-                    unit = Resources.Strings.G;
+                    unit = Plugins.Resources.Strings.G;
                 }
                 else if (Math.Abs(volume) >= 1e6)
                 {
                     volume = volume / 1e6;
-                    unit = Resources.Strings.M;
+                    unit = Plugins.Resources.Strings.M;
                 }
                 else if (Math.Abs(volume) >= 1000)
                 {
                     volume = volume / 1000;
-                    unit = Resources.Strings.k;
+                    unit = Plugins.Resources.Strings.k;
                 }
 
                 if (!string.IsNullOrEmpty(unit))
                 {
-                    return TruncateDouble(volume, 1) + Resources.Strings.DoubleDot + unit;
+                    return TruncateDouble(volume, 1) + Plugins.Resources.Strings.DoubleDot + unit;
                 }
             }
 
@@ -686,7 +686,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             stringBuilder.Remove(0, stringBuilder.Length);
             // The precision number is appended after the format prefix, which defaults to the
             // NumericFormat resource.
-            stringBuilder.Append(string.IsNullOrEmpty(format) ? Resources.Strings.NumericFormat : format).Append(precision);
+            stringBuilder.Append(string.IsNullOrEmpty(format) ? Plugins.Resources.Strings.NumericFormat : format).Append(precision);
             return stringBuilder.ToString();
         }
     }

@@ -758,9 +758,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
         protected virtual void ProcessMouseDown(NativeMouseEventArgs e)
         {
             // A right click opens the context menu and is never passed to an item.
-            if (e.Button == NativeMouseButton.Right)
+            if (e.Button == NativeMouseButtons.Right)
             {
-                CallContextMenuReady(new NativeContextMenu(new NativeMenuItem[0]) { Items = ContextMenuItems });
+                CallContextMenuReady(new NativeContextMenu(new NativeMenuItem[0]) { Items = ContextMenuItems.ToList() });
                 return;
             }
 

@@ -4,7 +4,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
     /// Layout direction of the toolbar items.
     /// </summary>
     public enum ToolBarRendererPlacingType { Horisontal, Vertical,
-    Horizontal,
+    Horizontal = Horisontal,
+    Top = Horisontal,
     Right,
     Wrap,
  }

@@ -113,7 +113,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
 
             // Any state other than None, such as hover or press, draws the glyph in the accent
             // colour.
-            if (this.State != ToolBarRendererState.None)
+            if (this.State != ToolBarRendererBaseItemState.None)
                 gr.DrawString(this.ArrowGlyph, this.Font, this.highLightBrush.Brush, this.ClientRectangle, SF);
             else
                 gr.DrawString(this.ArrowGlyph, this.Font, this.unChangedBrushBackGround.Brush, this.ClientRectangle, SF);

@@ -81,7 +81,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
 
             // On a top toolbar the separator is a vertical line one pixel wide and Size tall;
             // otherwise it is a horizontal line one pixel high and Size wide.
-            if (this.parentToolbar.PlacingType == ToolBarPositionType.Top)
+            if (this.parentToolbar.PlacingType == ToolBarRendererPlacingType.Top)
             {
                 this.ClientRectangle.X = x;
                 this.ClientRectangle.Y = y;

@@ -41,7 +41,7 @@ public class AlertMonitorBinaryExpression : IBinaryExpression
     {
         // Both operands and the condition are read without null checks, so this throws if either
         // operand was never assigned.
-        return $"{LeftOperand}{char.SpaceSeparator}{Condition.GetDescription()}{char.SpaceSeparator}{RightOperand}";
+        return $"{LeftOperand}{' '}{Condition.GetDescription()}{' '}{RightOperand}";
     }
 
     /// <summary>

@@ -106,7 +106,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.OrderEntry.CustomActions
                 // A missing or non-boolean repeat item keeps the current NeedRepeat value instead
                 // of resetting it.
                 if (value.GetItemByName(Strings.Need_repeat_on_candle_click) is SettingItemBoolean needRepeatItem)
-                    NeedRepeat = (bool)needRepeatItem;
+                    NeedRepeat = (bool)needRepeatItem.Value;
             }
         }
         #pragma warning restore CS0618 // Suppressing obsoletion warnings that appear due to the overriding of an inherited property that was marked as obsoleted.

@@ -189,6 +189,7 @@ public class LinkingPluginService :
     // Actions
     public void UseTableAsSource()
     {
+#if AREA_TABLE // the table renderer is not in the build yet: no plugin is a table plugin
         // Selection events make this window a source: each change in the table is published to its
         // group.
         if (plugin is not ITablePlugin tablePlugin)
@@ -204,6 +205,9 @@ public class LinkingPluginService :
         }
 
         tablePlugin.Table.SelectionChanged += OnTableSelectionChanged;
+#else
+        throw new InvalidOperationException("LinkingPluginService should be used by table or analytic plugins to use their selection as a source");
+#endif
     }
 
 

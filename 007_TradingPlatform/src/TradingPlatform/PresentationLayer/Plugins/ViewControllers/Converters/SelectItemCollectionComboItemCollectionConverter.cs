@@ -19,7 +19,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Converters
                 {
                     // Text is localized on the way to ComboItem; a confirmation that is not
                     // MessageBoxParameters becomes null.
-                    convertedValue = fromCollection.Select(x => new ComboItem(x.Text.loc(), x.Value)
+                    convertedValue = fromCollection.Select(x => new ComboItem(x.Text.loc(), (IComparable)x.Value)
                     {
                         SeparatorGroup = x.SeparatorGroup,
                         SelectConfirmation = x.SelectConfirmation as MessageBoxParameters,

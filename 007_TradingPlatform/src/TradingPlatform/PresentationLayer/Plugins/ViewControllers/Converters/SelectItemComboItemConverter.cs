@@ -13,7 +13,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Converters
 
             if (value is SelectItem fromSelectItem)
             {
-                convertedValue = new ComboItem(fromSelectItem.Text.loc(), fromSelectItem.Value)
+                convertedValue = new ComboItem(fromSelectItem.Text.loc(), (IComparable)fromSelectItem.Value)
                 {
                     SeparatorGroup = fromSelectItem.SeparatorGroup,
                     SelectConfirmation = fromSelectItem.SelectConfirmation as MessageBoxParameters,

@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomAction
     /// Hosts the list of custom actions attached to an alert rule, with an add button, a collapse
     /// toggle and an empty-content prompt shown when the list has no items.
     /// </summary>
-    public class CustomActionsContainerTemplateViewController : TemplateViewController
+    public partial class CustomActionsContainerTemplateViewController : TemplateViewController
     {
         /// <summary>
         /// Only action types in this list are rebuilt on populate; stored actions of any other type

@@ -5,7 +5,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomAction
     /// Action that places an order with full order-entry settings, edited in the order entry window
     /// and summarized in a label.
     /// </summary>
-    internal class OrderEntryCustomActionTemplateViewController : CustomActionTemplateViewController
+    internal partial class OrderEntryCustomActionTemplateViewController : CustomActionTemplateViewController
     {
         readonly ButtonViewController SettingsButton;
         readonly LabelViewController ValueLabel;

@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionCo
     /// Базовый класс для шаблонных контроллеров настроек выражений.
     /// Обеспечивает рендеринг и обновление элементов настроек ICustomizable в шаблоне HTML.
     /// </summary>
-    public class CustomExpressionItemTemplateViewController : TemplateViewController
+    public partial class CustomExpressionItemTemplateViewController : TemplateViewController
     {
         protected readonly List<SettingItemViewController> ControllersCache;
         protected readonly ExpressionContainerViewControllerConfig Config;

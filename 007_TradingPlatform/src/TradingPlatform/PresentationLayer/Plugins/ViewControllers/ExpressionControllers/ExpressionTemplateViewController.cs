@@ -21,7 +21,7 @@ public class ExpressionTemplateViewController : CustomExpressionItemTemplateView
     private readonly ExpressionBuilder expressionBuilder;
     public ExpressionBuilder ExpressionBuilder => expressionBuilder;
     public ExpressionTemplateViewController(IHtmlBindable bindedObject, ExpressionBuilder expressionBuilder, ExpressionContainerViewControllerConfig config, String parentId = null)
-        : base(bindedObject, ﾠ.g.qf.냼낺(), config, expressionBuilder, parentId)
+        : base(bindedObject, global::g.qf.냼낺(), config, expressionBuilder, parentId)
     {
         this.expressionBuilder = expressionBuilder;
     }
@@ -36,13 +36,13 @@ public class ExpressionTemplateViewController : CustomExpressionItemTemplateView
         foreach (SettingItemViewController viewControllerBase in ControllersCache)
         {
             String settingName = viewControllerBase.SettingItem.Name;
-            if (settingName == ﾠ.g.qf.난낙())
+            if (settingName == global::g.qf.난낙())
             {
-                viewControllerBase.AddClass(ﾠ.g.qf.냄냒());
+                viewControllerBase.AddClass(global::g.qf.냄냒());
             }
-            else if (settingName == ﾠ.g.qf.난넎() || settingName == ﾠ.g.qf.난낗())
+            else if (settingName == global::g.qf.난넎() || settingName == global::g.qf.난낗())
             {
-                viewControllerBase.AddClass(ﾠ.g.qf.냄넇());
+                viewControllerBase.AddClass(global::g.qf.냄넇());
             }
         }
     }

@@ -53,7 +53,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
 
                 // The element id joins the zone id and the zone type, so the same zone id listed
                 // under two types still gets two separate ids.
-                string symbolViewControllerId = timeZone.TimeZoneInfo.Id + timeZone.Type.ToString();
+                string symbolViewControllerId = timeZone.TimeZoneInfo.Id + timeZone.TimeZoneType.ToString();
 
                 CheckBoxViewController element = new CheckBoxViewController(BindedObject, symbolViewControllerId);
                 // The template must be inserted before Initialize, so the element exists in the
@@ -65,7 +65,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
                 // Tag holds the SettingItemTimeZone so the shared handler can find which zone was
                 // toggled.
                 element.Tag = settingItemTimeZone;
-                element.Label = TimeZone.ShortName(timeZone);
+                element.Label = timeZone.ShortName;
                 element.Comment = TimeZone.Cities(timeZone);
                 // The checked state is set before the handler is attached, so filling in the
                 // initial state raises no change.

@@ -36,12 +36,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Mi
         /// </summary>
         public AlertMonitorParameters CreateDefaultAlertMonitorParameters(AlertMonitorType alertMonitorType, object args)
         {
-            AlertMonitorParametersFactory alertMonitorParametersFactory = alertMonitorType switch
+            난.AlertMonitorTemplate alertMonitorParametersFactory = alertMonitorType switch
             {
-                AlertMonitorType.Price => new PriceAlertMonitorParametersFactory(args),
-                AlertMonitorType.Symbol => new SymbolAlertMonitorParametersFactory(args),
-                AlertMonitorType.Account => new AccountAlertMonitorParametersFactory(args),
-                _ => new DefaultAlertMonitorParametersFactory(args),
+                AlertMonitorType.Price => new 냣.PriceAlertTemplate(args),
+                AlertMonitorType.Symbol => new 냣.SymbolAlertTemplate(args),
+                AlertMonitorType.Account => new 냣.AccountAlertTemplate(args),
+                _ => new 냣.AdvancedAlertTemplate(args),
             };
 
             return alertMonitorParametersFactory.CreateParameters();

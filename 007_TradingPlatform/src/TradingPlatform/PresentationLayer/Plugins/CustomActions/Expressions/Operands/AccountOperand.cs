@@ -190,7 +190,7 @@ public class AccountOperand : AdditionalInfoEntityOperand<Account>, ICurrentAcco
     public override string ToString()
     {
         // With no account, only a space and the field name are shown.
-        return $"{this.CurrentAccount?.Name}{char.SpaceSeparator}{GetFieldName(this.Field)}";
+        return $"{this.CurrentAccount?.Name}{' '}{GetFieldName(this.Field)}";
     }
 
     #endregion ToString

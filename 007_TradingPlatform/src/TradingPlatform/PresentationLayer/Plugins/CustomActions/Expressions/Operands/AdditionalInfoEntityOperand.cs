@@ -85,8 +85,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Op
 		{
 			// Fixed fields come first, keyed by their constant name. Additional info items follow,
 			// keyed by their Id.
-			var fields = fixedFields.Select(a => new SelectItem(loc._(a, defaultValue: CA.branch.operand.select.fixedField), a)).ToList();
-			var additionalInfoItems = GetFilteredAdditionalInfoItems(entity)?.Select(a => new SelectItem(loc._(a.NameKey, defaultValue: CA.branch.operand.select.fixedField), a.Id)).ToList()
+			var fields = fixedFields.Select(a => new SelectItem((loc._(a) ?? CA.branch.operand.select.fixedField), a)).ToList();
+			var additionalInfoItems = GetFilteredAdditionalInfoItems(entity)?.Select(a => new SelectItem((loc._(a.NameKey) ?? CA.branch.operand.select.fixedField), a.Id)).ToList()
 				?? [];
 			// Union removes items that SelectItem's equality treats as duplicates and keeps the
 			// first one, so a fixed field wins over an additional info item that equals it.
@@ -129,7 +129,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Op
 		/// The display name of the field if found in the business object's additional information; otherwise, the original field identifier.
 		/// </returns>
 		protected string GetFieldName(string field) => Entity?.AdditionalInfo != null && Entity.AdditionalInfo.TryGetItem(field, out var info)
-			? loc._(info.NameKey, defaultValue: CA.branch.operand.select.fixedField)
+			? (loc._(info.NameKey) ?? CA.branch.operand.select.fixedField)
 			: field;
 
 		#region IExpressionOperand
@@ -140,7 +140,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Op
 		public string Name => _name;
 
 		/// <inheritdoc />
-		public string Title => Group + TradingPlatform.PresentationLayer.Plugins.g.qf.낹() + Field;
+		public string Title => Group + global::g.qf.낹() + Field;
 
 		/// <inheritdoc />
 		public string Description => Title;

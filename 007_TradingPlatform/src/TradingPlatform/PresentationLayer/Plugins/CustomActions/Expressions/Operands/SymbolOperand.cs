@@ -104,6 +104,6 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Op
 		public static List<SelectItem> GetFields(Symbol symbol) => GetFields(symbol, fixedFields);
 
 		/// <inheritdoc />
-		public override string ToString() => CurrentSymbol?.Name + TradingPlatform.PresentationLayer.Plugins.g.qf.낹() + GetFieldName(Field);
+		public override string ToString() => CurrentSymbol?.Name + global::g.qf.낹() + GetFieldName(Field);
 	}
 }

@@ -38,7 +38,7 @@ public sealed class OpenPluginCustomHotkey : CustomHotkey
             // even when it is null; without them, parameters are built only for a known symbol.
             if (parameters != null)
             {
-                if (parameters.TryGetValue(TradingPlatform.BusinessLayer.Enum.PlaceOrderRequestParameters.ToString(), out object value))
+                if (parameters.TryGetValue("PlaceOrderRequestParameters", out object value))
                 {
                     if (value is PlaceOrderRequestParameters placeOrderRequestParameters)
                     {
@@ -48,7 +48,7 @@ public sealed class OpenPluginCustomHotkey : CustomHotkey
             }
             else if (symbol != null)
             {
-                parameters = new PluginParameters(TradingPlatform.BusinessLayer.Enum.Symbol.ToString(), symbol);
+                parameters = new PluginParameters("Symbol", symbol);
             }
         }
         catch (Exception e)

@@ -23,7 +23,7 @@ public sealed class OpenTemplateCustomHotkey : CustomHotkey
         Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
         {
             Name = _hotkeyInfo.SelectedPlugin.Name,
-            Parameters = new PluginParameters().Add(TradingPlatform.BusinessLayer.Enum.PluginInfo.ToString(), _hotkeyInfo.SelectedPlugin)
+            Parameters = new PluginParameters().Add("PluginInfo", _hotkeyInfo.SelectedPlugin)
         });
     }
 }

@@ -31,7 +31,7 @@ public sealed class SwitchWorkspaceCustomHotkey : CustomHotkey
         if (this._hotkeyInformation.SelectedWorkspace == null)
             return;
 
-        Application.Instance.SendCommand(new Plugins.ApplicationCommandSetWorkspace()
+        Application.Instance.SendCommand(new TradingPlatform.PresentationLayer.Plugins.ApplicationCommandSetWorkspace()
         {
             WorkspaceId = this._hotkeyInformation.SelectedWorkspace.Id
         });

@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomAction
 /// Base for rows that have a repeat toggle. The toggle is a button that flips a flag stored in the
 /// settings under RepeatOptionKey.
 /// </summary>
-internal class RepeatableActionTemplateViewController : CustomActionTemplateViewController
+internal partial class RepeatableActionTemplateViewController : CustomActionTemplateViewController
 {
     protected readonly ButtonViewController repeatCheckbox;
     protected bool needRepeatAction;

@@ -61,7 +61,7 @@ public class ExpressionContainerViewControllerConfig
     /// </summary>
     public ExpressionContainerViewControllerConfig()
     {
-        FirstExpressionClass = ﾠ.g.qf.냎낤();
+        FirstExpressionClass = global::g.qf.냎낤();
         RemoveLastBracketController = false;
     }
 }

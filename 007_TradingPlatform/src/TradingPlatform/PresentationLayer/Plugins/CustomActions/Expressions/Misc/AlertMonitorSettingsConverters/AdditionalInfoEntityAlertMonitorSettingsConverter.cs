@@ -44,7 +44,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Mi
             // The value editor follows the runtime type of the stored value, and the same four
             // types are mapped back in GetExpressionContainer; anything else, including null,
             // becomes a string editor.
-            var valueSetting = expressionContainerAdapter.Value switch
+            SettingItem valueSetting = expressionContainerAdapter.Value switch
             {
                 double value => new SettingItemDouble(Constants.VALUE_NAME, value)
                 {

@@ -1,0 +1,11 @@
+namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomActions
+{
+    /// <summary>Stand-in for the string holder Custom (its texts are absent): each member is a marker made from its name.</summary>
+    internal static class Custom
+    {
+        public static class strategyNotConfigured
+        {
+            public static string loc(params object[] args) => "{Custom.strategyNotConfigured.loc}";
+        }
+    }
+}

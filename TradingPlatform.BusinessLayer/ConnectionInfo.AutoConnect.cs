@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class ConnectionInfo
+{
+    /// <summary>The connection is connected when the program starts.</summary>
+    public bool AutoConnect { get; set; }
+}

@@ -1,0 +1,6 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class SubscribeQuotesParameters
+{
+    public CancellationToken CancellationToken { get; set; }
+}

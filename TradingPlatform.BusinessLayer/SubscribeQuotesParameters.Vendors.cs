@@ -1,0 +1,13 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class SubscribeQuotesParameters
+{
+    public SubscribeQuotesParameters()
+    { }
+
+    public SubscribeQuotesParameters(string symbolId, SubscribeQuoteType subscribeType)
+    {
+        this.SymbolId = symbolId;
+        this.SubscribeType = subscribeType;
+    }
+}

@@ -1,0 +1,10 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>What a symbol's volume counts.</summary>
+public enum SymbolVolumeType
+{
+    /// <summary>The traded quantity.</summary>
+    Volume,
+    /// <summary>The number of trades.</summary>
+    Ticks,
+}

@@ -1,0 +1,11 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How a vendor serves the user's trade history.</summary>
+public class TradesHistoryMetadata
+{
+    /// <summary>Loaded trades may be kept in the local storage.</summary>
+    public bool AllowLocalStorage { get; set; }
+
+    /// <summary>Trades of one symbol can be loaded alone.</summary>
+    public bool AllowSingleSymbolLoading { get; set; }
+}

@@ -1,0 +1,31 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>Whether the user allows trading in the platform (locked: no order is sent from the panels).</summary>
+public enum TradingStatus
+{
+    Allowed,
+    Locked,
+
+    Normal = Allowed,
+    Avaliable = Allowed,
+}
+
+public sealed partial class Core
+{
+    private TradingStatus tradingStatus;
+
+    /// <summary>Whether trading is allowed or locked by the user.</summary>
+    public TradingStatus TradingStatus
+    {
+        get => this.tradingStatus;
+        set
+        {
+            if (this.tradingStatus == value)
+                return;
+            this.tradingStatus = value;
+            this.TradingStatusChanged?.Invoke(value);
+        }
+    }
+
+    public event Action<TradingStatus> TradingStatusChanged;
+}

@@ -1,0 +1,13 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class VariableTick
+{
+    /// <summary>Whether the low price itself belongs to the range.</summary>
+    public bool IncludeLowPrice { get; set; }
+
+    public VariableTick(double lowPrice, double highPrice, bool includeLowPrice, double tickSize, double tickCost)
+        : this(lowPrice, highPrice, tickSize, tickCost)
+    {
+        this.IncludeLowPrice = includeLowPrice;
+    }
+}

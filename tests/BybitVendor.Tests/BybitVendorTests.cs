@@ -1,0 +1,148 @@
+using TradingPlatform.BusinessLayer;
+
+namespace BybitVendor.Tests;
+
+[Collection(BybitCollection.Name)]
+public sealed class BybitVendorTests
+{
+    private readonly BybitFixture fixture;
+
+    public BybitVendorTests(BybitFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    [Fact]
+    public void ConnectsAndDisconnects_WrongSecretRefused()
+    {
+        using var server = new ExchangeServers.BybitServer(BybitFixture.ApiKey, BybitFixture.Secret);
+        BybitFixture.AddInstruments(server);
+        var connection = BybitFixture.CreateConnection(server, BybitFixture.ApiKey, BybitFixture.Secret);
+        Assert.True(connection.Connect().Success);
+        Assert.Equal(ConnectionState.Connected, connection.State);
+        connection.Disconnect();
+        Assert.Equal(ConnectionState.Disconnected, connection.State);
+
+        var wrong = BybitFixture.CreateConnection(server, BybitFixture.ApiKey, "other-secret");
+        var refused = wrong.Connect();
+        Assert.False(refused.Success);
+        Assert.Equal("[auth] Invalid apikey or signature.", refused.Message);
+        Assert.Equal(ConnectionState.Disconnected, wrong.State);
+    }
+
+    [Fact]
+    public void ListsSymbols_AndLooksThemUp()
+    {
+        var ids = fixture.Connection.BusinessObjects.Symbols.Select(s => s.Id).OrderBy(id => id).ToArray();
+        Assert.Equal(new[] { "BTCUSDT_SPOT", "ETHUSDT_SPOT" }, ids);
+
+        var symbol = Core.Instance.GetSymbol(new GetSymbolRequestParameters { SymbolId = "ETHUSDT_SPOT" }, fixture.Connection.Id);
+        Assert.Equal("ETH/USDT", symbol.Name);
+        Assert.Equal("ETH", symbol.Product.Id);
+        Assert.Equal("USDT", symbol.QuotingCurrency.Id);
+
+        var found = Core.Instance.SearchSymbols(new SearchSymbolsRequestParameters
+        {
+            ConnectionId = fixture.Connection.Id,
+            FilterName = "btc",
+            SymbolTypes = new List<SymbolType> { SymbolType.Crypto }
+        });
+        Assert.Equal("BTCUSDT_SPOT", Assert.Single(found).Id);
+    }
+
+    [Fact]
+    public void SubscribedSymbol_GetsQuotesAndTrades()
+    {
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SPOT");
+        var quotes = new List<Quote>();
+        var trades = new List<Last>();
+        QuoteHandler onQuote = (_, q) => { lock (quotes) quotes.Add(q); };
+        LastHandler onLast = (_, l) => { lock (trades) trades.Add(l); };
+        symbol.NewQuote += onQuote;
+        symbol.NewLast += onLast;
+        try
+        {
+            Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishOrderBook1("BTCUSDT", 100.5, 2, 101, 3) > 0
+                && fixture.Server.PublishTrade("BTCUSDT", 100.75, 0.5, "Sell") > 0, 5000));
+            Assert.True(SpinWait.SpinUntil(() => { lock (quotes) lock (trades) return quotes.Count > 0 && trades.Count > 0; }, 5000));
+
+            Assert.Equal((100.5, 2d, 101d, 3d), (quotes[0].Bid, quotes[0].BidSize, quotes[0].Ask, quotes[0].AskSize));
+            Assert.Equal((100.75, 0.5, AggressorFlag.Sell), (trades[0].Price, trades[0].Size, trades[0].AggressorFlag));
+            Assert.Equal(100.75, symbol.Last);
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
+            symbol.NewLast -= onLast;
+        }
+    }
+
+    [Fact]
+    public void LoadsMinuteBars()
+    {
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SPOT");
+        var to = new DateTime(2024, 1, 2, 0, 10, 0, DateTimeKind.Utc);
+
+        var bars = symbol.GetHistory(Period.MIN1, to.AddMinutes(-4), to).Cast<HistoryItemBar>().ToArray();
+
+        Assert.Equal(5, bars.Length);
+        Assert.Equal(to.AddMinutes(-4), bars[0].TimeLeft);
+        Assert.Equal(to, bars[^1].TimeLeft);
+        // the server's candle prices follow from their start time (stubs/ExchangeServers/BybitServer.cs)
+        long k = new DateTimeOffset(to).ToUnixTimeMilliseconds() / 60_000;
+        Assert.Equal((100 + k % 50, 100 + k % 50 + 1, 1 + k % 7), (bars[^1].Open, bars[^1].Close, bars[^1].Volume));
+    }
+
+    [Fact]
+    public void Account_PlacesAndCancelsLimitOrder()
+    {
+        var account = Assert.Single(fixture.Connection.BusinessObjects.Accounts);
+        Assert.Equal(fixture.Server.UserId, account.Id);
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SPOT");
+
+        // The vendor subscribes to its order updates on the private stream once connected.
+        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("order").Length > 0, 10000));
+        // The vendor's order-type ids are hidden strings: the limit type's id is the marker of its accessor.
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = symbol,
+            Account = account,
+            Side = Side.Sell,
+            OrderTypeId = "{낶}",
+            Price = 150,
+            Quantity = 0.5,
+            TimeInForce = TimeInForce.GTC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        Assert.Contains(placed.OrderId, fixture.Server.OpenOrderIds);
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) != null, 5000));
+        var order = Core.Instance.GetOrderById(placed.OrderId);
+        Assert.Equal((Side.Sell, 150d, 0.5), (order.Side, order.Price, order.TotalQuantity));
+
+        // More than the wallet holds is refused by the server.
+        var tooMuch = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = symbol, Account = account, Side = Side.Sell, OrderTypeId = "{낶}", Price = 150, Quantity = 1.6, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Failure, tooMuch.Status);
+        Assert.Equal("[order.create] Insufficient balance..", tooMuch.Message);
+
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        Assert.DoesNotContain(placed.OrderId, fixture.Server.OpenOrderIds);
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 5000));
+    }
+
+    [Fact]
+    public void LicenceRule_RefusedWithoutLicence()
+    {
+        // The vendor sets a licence rule (its name is a hidden string: the marker of its accessor) on: it holds only
+        // where the user's licence grants it, and the licence server's stand-in grants nothing.
+        const string licenceRule = "{냨}";
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SPOT");
+
+        Assert.Null(Core.Instance.Licences.GetLicenceRuleItem(licenceRule));
+        var check = Core.Instance.RulesManager.IsAllowed(licenceRule, symbol);
+        Assert.Equal(TradingOperationStatus.NotAllowed, check.Status);
+    }
+}

@@ -1,0 +1,43 @@
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
+
+namespace PresentationLayer.Tests;
+
+public class ViewControllerTests
+{
+    [Fact]
+    public void NumberEditorEditsItsSettingAndRefusesAValueOutOfRange()
+    {
+        var setting = new SettingItemInteger("Depth", 10) { Minimum = 1, Maximum = 50, Increment = 1 };
+        var settingChanges = new List<object>();
+        setting.ValueChanged += (_, e) => settingChanges.Add(e.NewValue);
+
+        var page = new FakeHtml();
+        var editor = SettingItemViewController.CreateController(page, setting);
+        int editorChanges = 0;
+        editor.ValueChanged += _ => editorChanges++;
+
+        // the editor shows the setting (its limits and value come through the bindings)
+        var numeric = (NumericViewController)typeof(SettingItemNumberViewController<int>)
+            .GetField("numericViewController", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+            .GetValue(editor);
+        Assert.Equal(10m, numeric.Value);
+        Assert.Equal(50m, numeric.Maximum);
+
+        // the user enters 25: the setting takes it and both raise their changed events
+        numeric.Value = 25;
+        Assert.Equal(25, setting.Value);
+        Assert.Equal(new object[] { 25 }, settingChanges);
+        Assert.Equal(1, editorChanges);
+
+        // 500 is beyond the setting's maximum: the editor refuses it and stores the limit
+        numeric.Value = 500;
+        Assert.Equal(50, setting.Value);
+        Assert.Equal(new object[] { 25, 50 }, settingChanges);
+
+        // a change of the setting (e.g. loaded settings) shows in the editor
+        setting.Value = 7;
+        Assert.Equal(7m, numeric.Value);
+    }
+}
