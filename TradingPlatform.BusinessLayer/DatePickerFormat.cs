@@ -8,4 +8,6 @@ public enum DatePickerFormat
     ShortTime,
     DateAndTime,
     DateAndTimeSeconds,
+    /// <summary>The date alone (the name some panels use for Date).</summary>
+    DateOnly = Date,
 }

@@ -10,4 +10,7 @@ public static class ExceptionExtensions
             messages.Add(e.Message);
         return string.Join(" -> ", messages);
     }
+
+    /// <summary>The messages of the exception and its inner exceptions (as GetFullMessageRecursive).</summary>
+    public static string GetMessageRecursive(this Exception exception) => exception.GetFullMessageRecursive();
 }

@@ -42,4 +42,7 @@ public static partial class SettingItemExtensions
         item = items.GetItemByName(name);
         return item != null;
     }
+
+    /// <summary>The value of the setting of that name inside the named group, as GetValue with that path.</summary>
+    public static T GetValue<T>(this IList<SettingItem> items, string groupName, string name) => items.GetValue<T>(new[] { groupName, name });
 }

@@ -7,4 +7,5 @@ public enum ValidateState
     Warning,
     Error,
     Fail = Error,
+    Valid = Success,
 }

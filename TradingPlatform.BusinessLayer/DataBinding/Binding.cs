@@ -43,6 +43,11 @@ public class Binding : IDisposable
             }
         }
 
+        // a target property's bindable name names the source property it shares (e.g. a picker's SelectedDate marked
+        // "value" binds to the setting's Value)
+        if (this.sourceProperty == null && this.targetProperty?.GetCustomAttribute<BindableAttribute>()?.Name is { } bindableName)
+            this.sourceProperty = BindableProperty.Find(source?.GetType(), bindableName);
+
         if (this.source is INotifyPropertyChanged sourceNotifier)
             sourceNotifier.PropertyChanged += this.Source_PropertyChanged;
         if (this.target is INotifyPropertyChanged targetNotifier && !ReferenceEquals(this.target, this.source))

@@ -1,10 +1,12 @@
 // Stands in for: the Bybit V5 account and trading side, for 053's vendor. Signed REST routes (the X-BAPI-* headers
 // checked as in BybitServer.cs): /v5/user/query-api (the key's account), /v5/account/info, /v5/account/fee-rate,
-// /v5/order/realtime (the open orders); public /v5/market/tickers and /v5/market/recent-trade (from the trades
+// /v5/order/realtime (the open orders), /v5/position/list (the positions of linear contracts); public /v5/market/tickers and /v5/market/recent-trade (from the trades
 // published to it). Streams: /v5/private (auth with the key's HMAC of "GET/realtime"+expires, then order, execution
 // and wallet pushes) and /v5/trade (auth, then order.create / order.cancel). Orders are checked against the
 // instrument and the wallet (a buy locks price x quantity of the quote coin, a sell the quantity of the base coin);
-// a market order fills at the last published trade price.
+// a market order fills at the last published trade price. A linear contract's fill changes its position (one-way:
+// size and average price, pushed on the position topic); its order needs the margin (price x quantity / leverage)
+// free in the settle coin.
 using System.Globalization;
 using System.Text.Json.Nodes;
 
@@ -20,8 +22,10 @@ public partial class BybitServer
     private readonly Dictionary<string, double> balances = new() { ["USDT"] = 1500.5 };
     private readonly Dictionary<string, JsonObject> openOrders = new();
     private readonly Dictionary<string, double> lastPrices = new();
+    private readonly Dictionary<string, JsonObject> positions = new();
     private readonly List<JsonObject> recentTrades = new();
     private long nextOrderId = 1000;
+    private const double Leverage = 10;
     private long nextTradeId = 1;
 
     /// <summary>The user id the key belongs to (the account id the vendor shows).</summary>
@@ -107,7 +111,7 @@ public partial class BybitServer
             }
         }
 
-        if (!request.Path.StartsWith("/v5/user/") && !request.Path.StartsWith("/v5/account/") && !request.Path.StartsWith("/v5/order/"))
+        if (!request.Path.StartsWith("/v5/user/") && !request.Path.StartsWith("/v5/account/") && !request.Path.StartsWith("/v5/order/") && !request.Path.StartsWith("/v5/position/"))
             return null;
 
         if (request.Header("X-BAPI-API-KEY") != apiKey)
@@ -152,6 +156,17 @@ public partial class BybitServer
                 {
                     foreach (var order in openOrders.Values.Where(o => (string)o["category"] == q["category"]))
                         list.Add(order.DeepClone());
+                }
+                return Ok(new JsonObject { ["category"] = q["category"], ["list"] = list, ["nextPageCursor"] = "" });
+            }
+
+            case ("GET", "/v5/position/list"):
+            {
+                var list = new JsonArray();
+                lock (accountLock)
+                {
+                    foreach (var position in positions.Values.Where(p => (string)p["category"] == q["category"]))
+                        list.Add(position.DeepClone());
                 }
                 return Ok(new JsonObject { ["category"] = q["category"], ["list"] = list, ["nextPageCursor"] = "" });
             }
@@ -251,7 +266,7 @@ public partial class BybitServer
 
         string baseCoin = (string)instrument["baseCoin"], quoteCoin = (string)instrument["quoteCoin"];
         var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
-        JsonObject order;
+        JsonObject order, position = null;
         lock (accountLock)
         {
             double price;
@@ -265,10 +280,14 @@ public partial class BybitServer
                 return TradeReply(reqId, op, 170135, "No last price to fill the market order at.", null);
 
             // a spot market buy is sized in the quote coin, everything else in the base coin
-            double baseQty = type == "Market" && side == "Buy" ? qty / price : qty;
-            bool enough = side == "Buy"
-                ? baseQty * price <= balances.GetValueOrDefault(quoteCoin) - Locked(quoteCoin)
-                : baseQty <= balances.GetValueOrDefault(baseCoin) - Locked(baseCoin);
+            bool linear = category == "linear";
+            double baseQty = type == "Market" && side == "Buy" && !linear ? qty / price : qty;
+            string settleCoin = (string)instrument["settleCoin"];
+            bool enough = linear
+                ? baseQty * price / Leverage <= balances.GetValueOrDefault(settleCoin) - Locked(settleCoin)
+                : side == "Buy"
+                    ? baseQty * price <= balances.GetValueOrDefault(quoteCoin) - Locked(quoteCoin)
+                    : baseQty <= balances.GetValueOrDefault(baseCoin) - Locked(baseCoin);
             if (!enough)
                 return TradeReply(reqId, op, 170131, "Insufficient balance.", null);
 
@@ -295,7 +314,16 @@ public partial class BybitServer
                 ["updatedTime"] = now.ToString()
             };
 
-            if (type == "Market")
+            if (type == "Market" && linear)
+            {
+                position = Fill(symbol, side == "Buy" ? baseQty : -baseQty, price, now);
+                order["orderStatus"] = "Filled";
+                order["avgPrice"] = Num(price);
+                order["leavesQty"] = "0";
+                order["cumExecQty"] = Num(baseQty);
+                order["cumExecValue"] = Num(baseQty * price);
+            }
+            else if (type == "Market")
             {
                 balances[baseCoin] = balances.GetValueOrDefault(baseCoin) + (side == "Buy" ? baseQty : -baseQty);
                 balances[quoteCoin] = balances.GetValueOrDefault(quoteCoin) + (side == "Buy" ? -baseQty * price : baseQty * price);
@@ -310,7 +338,9 @@ public partial class BybitServer
         }
 
         PushPrivate("order", order);
-        if ((string)order["orderStatus"] == "Filled")
+        if (position != null)
+            PushPrivate("position", position);
+        else if ((string)order["orderStatus"] == "Filled")
             PushPrivate("wallet", WalletBalance("UNIFIED")["list"]![0]!.AsObject());
         return TradeReply(reqId, op, 0, "OK", new JsonObject { ["orderId"] = (string)order["orderId"], ["orderLinkId"] = (string)order["orderLinkId"] });
     }
@@ -333,7 +363,47 @@ public partial class BybitServer
         return TradeReply(reqId, op, 0, "OK", new JsonObject { ["orderId"] = orderId, ["orderLinkId"] = (string)order["orderLinkId"] });
     }
 
-    /// <summary>What open orders lock of a coin: the quote coin of buys (price x leaves), the base coin of sells.</summary>
+    /// <summary>
+    /// A fill of a linear contract in one-way mode: the signed quantity joins the position (the average price follows
+    /// the quantity that adds to it; a position that flips side opens at the fill price).
+    /// </summary>
+    private JsonObject Fill(string symbol, double signedQty, double price, long now)
+    {
+        double size = 0, average = 0;
+        if (positions.TryGetValue(symbol, out var old))
+        {
+            size = ((string)old["side"] == "Sell" ? -1 : 1) * Parse(old["size"]);
+            average = Parse(old["avgPrice"]);
+        }
+
+        double newSize = size + signedQty;
+        if (Math.Sign(newSize) != Math.Sign(size))
+            average = newSize == 0 ? 0 : price;
+        else if (Math.Abs(newSize) > Math.Abs(size))
+            average = (average * Math.Abs(size) + price * Math.Abs(signedQty)) / Math.Abs(newSize);
+
+        var position = new JsonObject
+        {
+            ["positionIdx"] = 0,
+            ["symbol"] = symbol,
+            ["side"] = newSize > 0 ? "Buy" : newSize < 0 ? "Sell" : "",
+            ["size"] = Num(Math.Abs(newSize)),
+            ["avgPrice"] = Num(average),
+            ["leverage"] = Num(Leverage),
+            ["positionStatus"] = "Normal",
+            ["category"] = "linear",
+            ["createdTime"] = (old?["createdTime"]?.ToString()) ?? now.ToString(),
+            ["updatedTime"] = now.ToString()
+        };
+        if (newSize == 0)
+            positions.Remove(symbol);
+        else
+            positions[symbol] = position;
+        return position;
+    }
+
+    /// <summary>What open orders lock of a coin: the quote coin of buys (price x leaves), the base coin of sells; the
+    /// settle coin of linear orders (their margin).</summary>
     private double Locked(string coin)
     {
         double locked = 0;
@@ -343,6 +413,12 @@ public partial class BybitServer
             if (instrument == null)
                 continue;
             double leaves = Parse(order["leavesQty"]);
+            if ((string)order["category"] == "linear")
+            {
+                if ((string)instrument["settleCoin"] == coin)
+                    locked += leaves * Parse(order["price"]) / Leverage;
+                continue;
+            }
             if ((string)order["side"] == "Buy" && (string)instrument["quoteCoin"] == coin)
                 locked += leaves * Parse(order["price"]);
             else if ((string)order["side"] == "Sell" && (string)instrument["baseCoin"] == coin)

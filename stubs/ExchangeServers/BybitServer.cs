@@ -42,6 +42,26 @@ public partial class BybitServer : LocalServer
         }
     }
 
+    /// <summary>A linear perpetual contract settled in its quote coin.</summary>
+    public void AddLinearInstrument(string symbol, string baseCoin, string quoteCoin, string tickSize)
+    {
+        lock (instruments)
+        {
+            instruments.Add(("linear", new JsonObject
+            {
+                ["symbol"] = symbol,
+                ["contractType"] = "LinearPerpetual",
+                ["status"] = "Trading",
+                ["baseCoin"] = baseCoin,
+                ["quoteCoin"] = quoteCoin,
+                ["settleCoin"] = quoteCoin,
+                ["priceFilter"] = new JsonObject { ["tickSize"] = tickSize },
+                ["lotSizeFilter"] = new JsonObject { ["qtyStep"] = "0.001", ["minOrderQty"] = "0.001", ["maxOrderQty"] = "100" },
+                ["leverageFilter"] = new JsonObject { ["minLeverage"] = "1", ["maxLeverage"] = "100", ["leverageStep"] = "0.01" }
+            }));
+        }
+    }
+
     /// <summary>
     /// Open streams subscribed to the topic.
     /// </summary>

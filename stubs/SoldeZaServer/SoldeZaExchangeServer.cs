@@ -7,6 +7,7 @@
 //                                                       -> the order as booked (orderId, platform, no fills yet).
 //   GET  /open/ws?[token=<deviceId>:<jwt>&]pairs=A,B    -> WebSocket; one {"tick":{..}} message per pair, whose bid
 //                                                          and ask are the best prices of the open orders booked.
+// SoldeZaExchangeServer.Market.cs adds the assets, market data, open orders and cancels 010's vendor calls.
 // Errors answer {"message": ...} with status 400/401.
 using System.Collections.Concurrent;
 using System.Net;
@@ -25,7 +26,7 @@ using Newtonsoft.Json.Linq;
 
 namespace SoldeZaServer
 {
-    public sealed class SoldeZaExchangeServer : IAsyncDisposable
+    public sealed partial class SoldeZaExchangeServer : IAsyncDisposable
     {
         private const string BasePath = "/open";
         private const string Platform = "api";
@@ -53,6 +54,7 @@ namespace SoldeZaServer
             server.app.MapPost(BasePath + "/auth/login", server.LoginAsync);
             server.app.MapPost(BasePath + "/trading/orders", server.SendOrderAsync);
             server.app.Map(BasePath + "/ws", server.StreamAsync);
+            server.MapMarketAndAccount();
             await server.app.StartAsync();
             var address = server.app.Services.GetRequiredService<IServer>().Features.Get<IServerAddressesFeature>().Addresses.First();
             server.Port = new Uri(address).Port;
@@ -159,6 +161,7 @@ namespace SoldeZaServer
 
             var pairs = context.Request.Query["pairs"].ToString().Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
             using var socket = await context.WebSockets.AcceptWebSocketAsync();
+            streams[socket] = new SemaphoreSlim(1, 1);
             foreach (var pair in pairs)
             {
                 var message = new JObject { ["tick"] = ComputeTick(pair) };
@@ -183,6 +186,7 @@ namespace SoldeZaServer
             catch (Exception ex) when (ex is WebSocketException || ex is OperationCanceledException)
             {
             }
+            streams.TryRemove(socket, out _);
         }
 
         /// <summary>
@@ -202,6 +206,8 @@ namespace SoldeZaServer
             {
                 foreach (var order in orders)
                 {
+                    if (order["closedTime"] != null)
+                        continue;
                     var buying = (string)order["buyingCurrency"];
                     var selling = (string)order["sellingCurrency"];
                     var buyingQty = (double)order["buyingQty"];

@@ -34,10 +34,12 @@ public sealed class BybitFixture : IDisposable
     {
         server.AddSpotInstrument("BTCUSDT", "BTC", "USDT", "0.01");
         server.AddSpotInstrument("ETHUSDT", "ETH", "USDT", "0.05");
+        server.AddLinearInstrument("BTCUSDT", "BTC", "USDT", "0.1");
     }
 
     /// <summary>
-    /// A trading connection made from the connection the vendor lists: spot only, with the user's key, on that server.
+    /// A trading connection made from the connection the vendor lists: spot and linear contracts, with the user's key, on
+    /// that server.
     /// (The vendor names its streams after the vendor, so two of its connections share them on one server.)
     /// </summary>
     public static Connection CreateConnection(BybitServer server, string apiKey, string secret)
@@ -56,7 +58,6 @@ public sealed class BybitFixture : IDisposable
             new SettingItemGroup("{trading}", new List<SettingItem>
             {
                 new SettingItemBoolean("{inverseTrading}", false),
-                new SettingItemBoolean("{linearTrading}", false),
                 new SettingItemBoolean("{optionsTrading}", false)
             })
         };

@@ -34,7 +34,8 @@ public sealed class BybitVendorTests
     public void ListsSymbols_AndLooksThemUp()
     {
         var ids = fixture.Connection.BusinessObjects.Symbols.Select(s => s.Id).OrderBy(id => id).ToArray();
-        Assert.Equal(new[] { "BTCUSDT_SPOT", "ETHUSDT_SPOT" }, ids);
+        // the linear contract comes with its spot index
+        Assert.Equal(new[] { ".BTCUSDT_INDEX", "BTCUSDT_SPOT", "BTCUSDT_SWAP", "ETHUSDT_SPOT" }, ids);
 
         var symbol = Core.Instance.GetSymbol(new GetSymbolRequestParameters { SymbolId = "ETHUSDT_SPOT" }, fixture.Connection.Id);
         Assert.Equal("ETH/USDT", symbol.Name);
@@ -144,5 +145,28 @@ public sealed class BybitVendorTests
         Assert.Null(Core.Instance.Licences.GetLicenceRuleItem(licenceRule));
         var check = Core.Instance.RulesManager.IsAllowed(licenceRule, symbol);
         Assert.Equal(TradingOperationStatus.NotAllowed, check.Status);
+    }
+
+    [Fact]
+    public void LinearMarketOrder_OpensPosition_ThenClosed()
+    {
+        var account = Assert.Single(fixture.Connection.BusinessObjects.Accounts);
+        var contract = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SWAP");
+        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("position").Length > 0, 10000));
+        Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishTrade("BTCUSDT", 30000, 1, "Buy") >= 0, 1000));
+
+        // the market type's id is the marker of its hidden accessor
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = "{낕}", Quantity = 0.02, TimeInForce = TimeInForce.IOC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 5000));
+        var position = Core.Instance.Positions.Single(p => p.Symbol == contract);
+        Assert.Equal((Side.Buy, 0.02, 30000d), (position.Side, position.Quantity, position.OpenPrice));
+
+        var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
+        Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+        Assert.True(SpinWait.SpinUntil(() => !Core.Instance.Positions.Any(p => p.Symbol == contract), 5000));
     }
 }

@@ -42,14 +42,39 @@ internal sealed class ConsoleProcess : IDisposable
         var watch = Stopwatch.StartNew();
         while (watch.ElapsedMilliseconds < timeoutMs)
         {
+            bool exited = this.Process.HasExited;
             if (this.Output.Split(text).Length > times)
                 return true;
+            if (exited)
+            {
+                this.Process.WaitForExit();
+                return this.Output.Split(text).Length > times;
+            }
             Thread.Sleep(50);
         }
         return false;
     }
 
-    public static int FreePort()
+    /// <summary>
+    /// Starts the console on a free port of 127.0.0.1 and waits until it listens; a port that another process took
+    /// between the probe and the console's bind is given up for another one.
+    /// </summary>
+    public static ConsoleProcess StartListening(out int port)
+    {
+        for (int attempt = 0; ; attempt++)
+        {
+            port = FreePort();
+            var console = new ConsoleProcess("--address", "127.0.0.1", "--port", port.ToString());
+            if (console.WaitForOutput("Waiting for a connection...", timeoutMs: 60000))
+                return console;
+            string output = console.Output;
+            console.Dispose();
+            if (attempt == 2)
+                throw new InvalidOperationException("The console did not start listening: " + output);
+        }
+    }
+
+    private static int FreePort()
     {
         var listener = new TcpListener(IPAddress.Loopback, 0);
         listener.Start();

@@ -25,9 +25,7 @@ public class ConsoleStartTests
     [Fact]
     public void StartsListeningAndAcceptsAConsole()
     {
-        int port = ConsoleProcess.FreePort();
-        using var console = new ConsoleProcess("--address", "127.0.0.1", "--port", port.ToString());
-        Assert.True(console.WaitForOutput("Waiting for a connection..."), console.Output);
+        using var console = ConsoleProcess.StartListening(out int port);
 
         using var client = ConnectTo(port);
         Assert.True(console.WaitForOutput("Connection accept"), console.Output);
@@ -48,9 +46,7 @@ public class ConsoleStartTests
     [Fact]
     public void UnknownStrategyIsLoggedAndDroppedAndTheConsoleKeepsListening()
     {
-        int port = ConsoleProcess.FreePort();
-        using var console = new ConsoleProcess("--address", "127.0.0.1", "--port", port.ToString());
-        Assert.True(console.WaitForOutput("Waiting for a connection..."), console.Output);
+        using var console = ConsoleProcess.StartListening(out int port);
 
         using var client = ConnectTo(port);
         SendFramed(client, new BacktestingRequestStartBacktesting
@@ -69,9 +65,7 @@ public class ConsoleStartTests
     [Fact]
     public void StopRequestEndsTheProcess()
     {
-        int port = ConsoleProcess.FreePort();
-        using var console = new ConsoleProcess("--address", "127.0.0.1", "--port", port.ToString());
-        Assert.True(console.WaitForOutput("Waiting for a connection..."), console.Output);
+        using var console = ConsoleProcess.StartListening(out int port);
 
         using var client = ConnectTo(port);
         SendFramed(client, new BacktestingRequestStopBacktesting());

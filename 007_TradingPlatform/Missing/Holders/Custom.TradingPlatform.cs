@@ -3,9 +3,6 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomAction
     /// <summary>Stand-in for the string holder Custom (its texts are absent): each member is a marker made from its name.</summary>
     internal static class Custom
     {
-        public static class strategyNotConfigured
-        {
-            public static string loc(params object[] args) => "{Custom.strategyNotConfigured.loc}";
-        }
+        public const string strategyNotConfigured = "{Custom.strategyNotConfigured}";
     }
 }

@@ -26,13 +26,15 @@ namespace PrinoZo
         internal const string USE_SAVED_TOKEN = "useSavedToken";
         internal const string STOP_LOSS = "SL";
         internal const string TAKE_PROFIT = "TP";
+        internal const string REST_URL = "REST URL";
+        internal const string WS_URL = "WS URL";
         
         /// <summary>
         /// Created on each Connect from the chosen connection type and null until the first
         /// Connect; every member but Disconnect dereferences it directly, so calling them before a
         /// successful Connect throws.
         /// </summary>
-        private 넌.넌낢 internalVendor;
+        private SoldeZaIntegration internalVendor;
 
         /// <summary>
         /// Runs once before any member of this type is used, so the registrations below happen
@@ -104,7 +106,10 @@ namespace PrinoZo
                                 Text = loc.key(a.u.냸()),
                                 Relation = new SettingItemRelationVisibility(CONNECTION,
                                     realConnectionItem)
-                            }
+                            },
+                            // The server's addresses: empty takes the chosen connection's own.
+                            new SettingItemString(REST_URL, string.Empty),
+                            new SettingItemString(WS_URL, string.Empty)
                         }),
                         new SettingItemGroup(a.u.낸(), new List<SettingItem>
                         {
@@ -148,15 +153,15 @@ namespace PrinoZo
             {
                 // The default choice uses the real configuration but a different handler type than
                 // the real-with-login choice.
-                internalVendor = new 넌.넌냱(SoldeZaConfig.Real);
+                internalVendor = new SoldeZaHistory(WithAddresses(SoldeZaConfig.Real, connectRequestParameters));
             }
             else if (connectionType == a.u.납())
             {
-                internalVendor = new 넌.넌냠(SoldeZaConfig.Demo);
+                internalVendor = new 넌.넌냠(WithAddresses(SoldeZaConfig.Demo, connectRequestParameters));
             }
             else if (connectionType == a.u.낷())
             {
-                internalVendor = new 넌.넌냠(SoldeZaConfig.Real);
+                internalVendor = new 넌.넌냠(WithAddresses(SoldeZaConfig.Real, connectRequestParameters));
             }
             else
             {
@@ -175,6 +180,18 @@ namespace PrinoZo
             internalVendor.낿(PushMessage);
 
             return internalVendor.Connect(connectRequestParameters);
+        }
+
+        /// <summary>The server's configuration, with the addresses the connection's settings give (where they give one).</summary>
+        private static SoldeZaConfig WithAddresses(SoldeZaConfig config, ConnectRequestParameters connectRequestParameters)
+        {
+            var restUrl = connectRequestParameters.ConnectionSettings.GetValue<string>(a.u.냯(), REST_URL);
+            var wsUrl = connectRequestParameters.ConnectionSettings.GetValue<string>(a.u.냯(), WS_URL);
+            if (!string.IsNullOrEmpty(restUrl))
+                config.BaseRestUrl = restUrl;
+            if (!string.IsNullOrEmpty(wsUrl))
+                config.BaseWebSocketUrl = wsUrl;
+            return config;
         }
 
         internal static void Log(string message)

@@ -22,9 +22,9 @@ namespace AggregatorHeikenAshi
         private bool Smoothing;
         private int SmoothingPeriod;
         private HeikenAshiSmoosedType smoothingType1;
-        private 냭.냭낢 Smoother1;
+        private Smoothing.BarSmoother Smoother1;
         private HeikenAshiSmoosedType smoothingType2;
-        private 냭.냭낢 Smoother2;
+        private Smoothing.BarSmoother Smoother2;
         private IHistoryProcessor HistoryProcessor;
         /// <summary>
         /// Candle currently being built; _prevItem is the candle its open is derived from.
@@ -58,9 +58,9 @@ namespace AggregatorHeikenAshi
         /// </summary>
         static HistoryProcessorHeikenAshi()
         {
-            냭.냭낕.낿(typeof(Core).Assembly.Location);
-            냭.냭낕.낿(typeof(HistoryProcessorHeikenAshi).Assembly.Location);
-            냭.냭낲.낿(typeof(Core).Assembly, typeof(HistoryProcessorHeikenAshi).Assembly);
+            Infrastructure.LibrarySignatureChecker.EnsureSigned(typeof(Core).Assembly.Location);
+            Infrastructure.LibrarySignatureChecker.EnsureSigned(typeof(HistoryProcessorHeikenAshi).Assembly.Location);
+            Infrastructure.AssemblyIdentityChecker.EnsureMatches(typeof(Core).Assembly, typeof(HistoryProcessorHeikenAshi).Assembly);
         }
 
         public override SubscribeQuoteType? GetSubscribeQuoteType => HistoryProcessor.GetSubscribeQuoteType;
@@ -211,12 +211,12 @@ namespace AggregatorHeikenAshi
                         // first bars of history produce no output.
                         if (Smoothing)
                         {
-                            Smoother1.낿(_item);
-                            var _item2 = Smoother1.낒(_item);
+                            Smoother1.AddBar(_item);
+                            var _item2 = Smoother1.Smooth(_item);
                             if (_item2 != null)
                             {
-                                Smoother2.낿(_item2);
-                                _item2 = Smoother2.낒(_item2);
+                                Smoother2.AddBar(_item2);
+                                _item2 = Smoother2.Smooth(_item2);
                                 if (_item2 != null)
                                 {
                                     result.Add(_item2);
@@ -306,12 +306,12 @@ namespace AggregatorHeikenAshi
             HistoryProcessor_NewHistoryItem(bar);
             if (Smoothing)
             {
-                Smoother1.낿(_item);
-                processedBar = Smoother1.낒(_item);
+                Smoother1.AddBar(_item);
+                processedBar = Smoother1.Smooth(_item);
                 if (processedBar != null)
                 {
-                    Smoother2.낿(processedBar);
-                    processedBar = Smoother2.낒(processedBar);
+                    Smoother2.AddBar(processedBar);
+                    processedBar = Smoother2.Smooth(processedBar);
                 }
             }
             else
@@ -344,8 +344,8 @@ namespace AggregatorHeikenAshi
                 // On updates the smoothers are only recomputed, not fed again, so the in-progress
                 // candle is not added twice. A null from the first smoother is passed straight to
                 // the second.
-                processedBar = Smoother1.낒(_item);
-                processedBar = Smoother2.낒(processedBar);
+                processedBar = Smoother1.Smooth(_item);
+                processedBar = Smoother2.Smooth(processedBar);
             }
             else
             {
@@ -411,14 +411,14 @@ namespace AggregatorHeikenAshi
             _item.FundingRate = item.FundingRate;
         }
 
-        private 냭.냭낢 GetSmoother(HeikenAshiSmoosedType type, int period)
+        private Smoothing.BarSmoother GetSmoother(HeikenAshiSmoosedType type, int period)
         {
             return type switch
             {
-                HeikenAshiSmoosedType.SMA => new 너.너낣(period),
-                HeikenAshiSmoosedType.EMA2 => new 너.너낰(period),
+                HeikenAshiSmoosedType.SMA => new Smoothing.SimpleBarSmoother(period),
+                HeikenAshiSmoosedType.EMA2 => new Smoothing.ExponentialBarSmoother(period),
                 HeikenAshiSmoosedType.LWMA => new 너.LWMA(period),
-                HeikenAshiSmoosedType.HChLSmoother => new 너.너냯(period),
+                HeikenAshiSmoosedType.HChLSmoother => new Smoothing.SmoothedBarSmoother(period),
                 _ => throw new NotSupportedException($"{Resources.HeikenAshiSmoothingNoInteriorsError}{type}{Resources.HeikenAshiSmoothingShouldNotHappenError}")
             };
         }

@@ -4,11 +4,11 @@ namespace Common
 {
     internal static class HistoryItemExtensions
     {
-        public static bool TryGetPriceData(this IHistoryItem item, Symbol symbol, HistoryType historyType, out 너.너낒 priceData)
+        public static bool TryGetPriceData(this IHistoryItem item, Symbol symbol, HistoryType historyType, out HistoryProcessorContainer.Data.CandleData priceData)
         {
             // Time bounds are always copied. Price fields are filled only for the three item types
             // below.
-            priceData = new 너.너낒
+            priceData = new HistoryProcessorContainer.Data.CandleData
             {
                 TicksLeft = item.TicksLeft,
                 TicksRight = item.TicksRight

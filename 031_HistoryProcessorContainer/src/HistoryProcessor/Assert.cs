@@ -3,7 +3,7 @@ using System.Runtime.CompilerServices;
 
 #nullable enable
 
-namespace HistoryProcessor
+namespace HistoryProcessorChecks
 {
     /// <summary>
     /// Ends the process when this assembly and the UI assembly differ in product name or version.

@@ -1,5 +1,5 @@
 using AuthenticodeExaminer;
-using HistoryProcessor.Configs;
+using HistoryProcessorChecks.Configs;
 using System.Runtime.CompilerServices;
 using System;
 using System.IO;
@@ -7,7 +7,7 @@ using System.Linq;
 
 #nullable enable
 
-namespace HistoryProcessor
+namespace HistoryProcessorChecks
 {
     internal static class Authentication
     {

@@ -62,7 +62,7 @@ namespace HistoryProcessorLineBreak
 		{
 			SignatureVerifier.EnsureSigned(typeof(Core).Assembly.Location);
 			SignatureVerifier.EnsureSigned(typeof(HistoryProcessorLineBreak).Assembly.Location);
-			냭.냭냻.낿(typeof(Core).Assembly, typeof(HistoryProcessorLineBreak).Assembly);
+			HistoryProcessorContainer.Core.AssemblyIntegrityCheck.Verify(typeof(Core).Assembly, typeof(HistoryProcessorLineBreak).Assembly);
 		}
 
 		public override SubscribeQuoteType? GetSubscribeQuoteType => this.sourceProcessor.GetSubscribeQuoteType;

@@ -28,11 +28,11 @@ namespace HistoryProcessorPointsAndFigures
         /// </summary>
         static HistoryProcessorPointsAndFigures()
         {
-            냭.냭냩.낿(typeof(Core).Assembly.Location);
-            냭.냭냩.낿(typeof(HistoryProcessorPointsAndFigures).Assembly.Location);
+            Common.SignatureVerifier.EnsureValid(typeof(Core).Assembly.Location);
+            Common.SignatureVerifier.EnsureValid(typeof(HistoryProcessorPointsAndFigures).Assembly.Location);
             // Compares the platform core assembly with this one; see AssemblyConsistencyCheck,
             // which ends the process when product or version differ.
-            냭.냭낔.낿(typeof(Core).Assembly, typeof(HistoryProcessorPointsAndFigures).Assembly);
+            Common.AssemblyConsistencyCheck.EnsureMatching(typeof(Core).Assembly, typeof(HistoryProcessorPointsAndFigures).Assembly);
         }
 
         private IHistoryProcessor _baseProcessor;
@@ -258,7 +258,7 @@ namespace HistoryProcessorPointsAndFigures
                 if (!item.TryGetPriceData(this._symbol, this._historyType, out var priceData))
                     return null;
 
-                var result = this.ProcessPrice((냭.냭냗)priceData);
+                var result = this.ProcessPrice((HistoryProcessorContainer.Core.CustomPriceData)priceData);
                 results.Add(result);
             }
             else
@@ -269,10 +269,10 @@ namespace HistoryProcessorPointsAndFigures
                 // If high equals low, the item is a single price and is processed once.
                 if (priceData.High == priceData.Low)
                 {
-                    var data = priceData.낿();
+                    var data = priceData.Clone();
                     data.Price = priceData.High;
 
-                    var result = this.ProcessPrice((냭.냭냗)data);
+                    var result = this.ProcessPrice((HistoryProcessorContainer.Core.CustomPriceData)data);
                     results.Add(result);
                 }
                 else
@@ -282,28 +282,28 @@ namespace HistoryProcessorPointsAndFigures
                     // second.
                     int i = this._direction.HasValue ? (int)this._direction.Value : (item[PriceType.Open] < item[PriceType.Close] ? 0 : 1);
 
-                    var high = priceData.낿();
+                    var high = priceData.Clone();
                     high.Price = priceData.High;
 
-                    var low = priceData.낿();
+                    var low = priceData.Clone();
                     low.Price = priceData.Low;
 
                     if (i == 0)
                     {
-                        var result = this.ProcessPrice((냭.냭냗)high);
+                        var result = this.ProcessPrice((HistoryProcessorContainer.Core.CustomPriceData)high);
                         results.Add(result);
 
                         // The second price of the same item passes true, so the item's volume and
                         // tick count are added to the column only once.
-                        result = this.ProcessPrice((냭.냭냗)low, true);
+                        result = this.ProcessPrice((HistoryProcessorContainer.Core.CustomPriceData)low, true);
                         results.Add(result);
                     }
                     else
                     {
-                        var result = this.ProcessPrice((냭.냭냗)low);
+                        var result = this.ProcessPrice((HistoryProcessorContainer.Core.CustomPriceData)low);
                         results.Add(result);
 
-                        result = this.ProcessPrice((냭.냭냗)high, true);
+                        result = this.ProcessPrice((HistoryProcessorContainer.Core.CustomPriceData)high, true);
                         results.Add(result);
                     }
                 }
@@ -312,7 +312,7 @@ namespace HistoryProcessorPointsAndFigures
             return results;
         }
 
-        private (IHistoryItem, IHistoryItem) ProcessPrice(냭.냭냗 price, bool volumeAlreadyCounted = false)
+        private (IHistoryItem, IHistoryItem) ProcessPrice(HistoryProcessorContainer.Core.CustomPriceData price, bool volumeAlreadyCounted = false)
         {
             HistoryItemBar hb = null;
             HistoryItemBar hb2 = null;
@@ -363,7 +363,7 @@ namespace HistoryProcessorPointsAndFigures
             return (hb, hb2);
         }
 
-        private void ProcessDirectionalMove(냭.냭냗 price, double ticks, bool volumeAlreadyCounted, out HistoryItemBar updatedBar, out HistoryItemBar newBar)
+        private void ProcessDirectionalMove(HistoryProcessorContainer.Core.CustomPriceData price, double ticks, bool volumeAlreadyCounted, out HistoryItemBar updatedBar, out HistoryItemBar newBar)
         {
             updatedBar = null;
             newBar = null;

@@ -43,9 +43,9 @@ namespace HistoryProcessorPriceChangesCountBars
         /// </summary>
         static HistoryProcessorPriceChangesCountBars()
         {
-            냭.냭냳.낿(typeof(Core::TradingPlatform.BusinessLayer.Core).Assembly.Location);
-            냭.냭냳.낿(typeof(HistoryProcessorPriceChangesCountBars).Assembly.Location);
-            냭.냭냦.낿(typeof(Core::TradingPlatform.BusinessLayer.Core).Assembly, typeof(HistoryProcessorPriceChangesCountBars).Assembly);
+            Extensions.SignatureValidator.EnsureValidSignature(typeof(Core::TradingPlatform.BusinessLayer.Core).Assembly.Location);
+            Extensions.SignatureValidator.EnsureValidSignature(typeof(HistoryProcessorPriceChangesCountBars).Assembly.Location);
+            Extensions.AssemblyIdentityGuard.EnsureSameIdentity(typeof(Core::TradingPlatform.BusinessLayer.Core).Assembly, typeof(HistoryProcessorPriceChangesCountBars).Assembly);
         }
 
         /// <summary>

@@ -1,5 +1,5 @@
 using TradingPlatform.BusinessLayer;
-using HistoryProcessor;
+using HistoryProcessorChecks;
 using HistoryProcessorRenko.Extensions;
 using IHistoryItem = TradingPlatform.BusinessLayer.IHistoryItem;
 

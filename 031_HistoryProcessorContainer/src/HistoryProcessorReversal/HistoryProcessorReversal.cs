@@ -18,9 +18,9 @@ public class HistoryProcessorReversal : HistoryProcessor
     {
         // A static constructor runs once, before the first instance is created or any static
         // member is used.
-        냭.냭냫.낿(typeof(Core).Assembly.Location);
-        냭.냭냫.낿(typeof(HistoryProcessorReversal).Assembly.Location);
-        냭.냭낛.낿(typeof(Core).Assembly, typeof(HistoryProcessorReversal).Assembly);
+        냭.AssemblyTrustChecker.EnsureSafe(typeof(Core).Assembly.Location);
+        냭.AssemblyTrustChecker.EnsureSafe(typeof(HistoryProcessorReversal).Assembly.Location);
+        냭.AssemblyRelationChecker.EnsureRelated(typeof(Core).Assembly, typeof(HistoryProcessorReversal).Assembly);
     }
 
     #endregion Static constructors

@@ -26,9 +26,9 @@ public sealed class HistoryProcessorVwap : HistoryProcessor
     /// </summary>
     static HistoryProcessorVwap()
     {
-        AssemblyProvider.Add(typeof(Core).Assembly.Location);
-        AssemblyProvider.Add(typeof(HistoryAggregationVwap).Assembly.Location);
-        ReferencedAssemblies.Add(typeof(Core).Assembly, typeof(HistoryAggregationVwap).Assembly);
+        Verification.ProcessorSignatureGuard.EnsureSigned(typeof(Core).Assembly.Location);
+        Verification.ProcessorSignatureGuard.EnsureSigned(typeof(HistoryAggregationVwap).Assembly.Location);
+        Verification.ProcessorAssemblyIdentityGuard.EnsureSameProduct(typeof(Core).Assembly, typeof(HistoryAggregationVwap).Assembly);
     }
 
     public static HistoryAggregation GetInfo()

@@ -7,7 +7,7 @@ namespace Integrity
 	/// <summary>
 	/// Ends the process unless the platform assembly and this assembly share product and version.
 	/// </summary>
-	internal static class AssemblyIdentityCheck
+	internal static partial class AssemblyIdentityCheck
 	{
 		[MethodImpl(MethodImplOptions.AggressiveInlining)]
 		internal static void Verify(System.Reflection.Assembly platformAssembly, System.Reflection.Assembly ownAssembly)

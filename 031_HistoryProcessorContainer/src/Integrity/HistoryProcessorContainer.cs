@@ -285,7 +285,7 @@ namespace Integrity
 
 namespace Integrity
 {
-    internal static class AssemblyIdentityCheck
+    internal static partial class AssemblyIdentityCheck
     {
         [MethodImpl(MethodImplOptions.AggressiveInlining)]
         internal static void EnsureMatch(Assembly first, Assembly second)

@@ -3,10 +3,10 @@ namespace 너
     /// <summary>
     /// Linearly weighted moving average over the stored bars, with weights 1 to SmoothingPeriod.
     /// </summary>
-    internal sealed class LWMA : 너낿
+    internal sealed class LWMA : Smoothing.BarSmoother
     {
         public LWMA(int period): base(period) { }
-        public override TradingPlatform.BusinessLayer.HistoryItemBar 낒(TradingPlatform.BusinessLayer.HistoryItemBar item)
+        public override TradingPlatform.BusinessLayer.HistoryItemBar Smooth(TradingPlatform.BusinessLayer.HistoryItemBar item)
         {
             // No output until the window holds SmoothingPeriod bars.
             if (bars.Count < SmoothingPeriod)

@@ -6,7 +6,7 @@ using System.Runtime.CompilerServices;
 
 using AuthenticodeExaminer;
 
-static class SignatureValidator
+static partial class SignatureValidator
 {
 	[MethodImpl(MethodImplOptions.AggressiveInlining)] 
 	internal static void EnsureSigned(string path)

@@ -11,7 +11,7 @@ namespace 냭
     /// Checks an assembly file's Authenticode signature and signing certificate thumbprint.
     /// Validate exits the process on failure.
     /// </summary>
-    internal static class SignatureValidator
+    internal static partial class SignatureValidator
     {
         [MethodImpl(MethodImplOptions.AggressiveInlining)]
         internal static void Validate(string path)

@@ -1,6 +1,5 @@
 using SoldeZa.API;
 using SoldeZa.API.Models;
-using SoldeZa.API.Models.Wallet;
 using Newtonsoft.Json;
 using Refit;
 using System;

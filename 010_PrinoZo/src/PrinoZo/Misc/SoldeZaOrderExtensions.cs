@@ -20,16 +20,16 @@ internal static class SoldeZaOrderExtensions
     /// Looks up the override in both currency orders, so either direction maps to the same symbol;
     /// null when neither is listed.
     /// </summary>
-    public static string MapToSymbol(this SoldeZa.API.Models.Trading.SoldeZaOrder order, Map<SymbolPair,string> symbolOverrides)
+    public static string MapToSymbol(this SoldeZa.API.Models.Trading.SoldeZaOrder order, Map<CrossCurrencyPair,string> symbolOverrides)
     {
-        var pair = new SymbolPair(order.BuyingCurrency, order.SellingCurrency);
+        var pair = new CrossCurrencyPair(order.BuyingCurrency, order.SellingCurrency);
         if (symbolOverrides.TryGetDirect(pair, out var symbol)) return symbol;
-        pair = new SymbolPair(order.SellingCurrency, order.BuyingCurrency);
+        pair = new CrossCurrencyPair(order.SellingCurrency, order.BuyingCurrency);
         if (symbolOverrides.TryGetDirect(pair, out symbol)) return symbol;
         return null;
     }
 
-    public static string GetQuoteCurrency(this SoldeZa.API.Models.Trading.SoldeZaOrder order, Map<SymbolPair, string> symbolOverrides)
+    public static string GetQuoteCurrency(this SoldeZa.API.Models.Trading.SoldeZaOrder order, Map<CrossCurrencyPair, string> symbolOverrides)
     {
         var symbol = order.MapToSymbol(symbolOverrides);
         if (string.IsNullOrEmpty(symbol)) return null;

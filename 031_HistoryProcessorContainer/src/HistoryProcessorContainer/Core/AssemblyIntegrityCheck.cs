@@ -13,11 +13,11 @@ namespace HistoryProcessorContainer.Core
         [MethodImpl(MethodImplOptions.AggressiveInlining)]
         internal static void Verify(Assembly expected, Assembly actual)
         {
-            if (AssemblyFingerprint.GetFirst(expected) != AssemblyFingerprint.GetFirst(actual)) {
+            if (AssemblyExtensions.GetProduct(expected) != AssemblyExtensions.GetProduct(actual)) {
                 // Exit code 0 gives no sign to the caller that a mismatch occurred.
                 Environment.Exit(0);
             }
-            if (AssemblyFingerprint.GetSecond(expected) != AssemblyFingerprint.GetSecond(actual)) {
+            if (AssemblyExtensions.GetVersion(expected) != AssemblyExtensions.GetVersion(actual)) {
                 Environment.Exit(0);
             }
         }

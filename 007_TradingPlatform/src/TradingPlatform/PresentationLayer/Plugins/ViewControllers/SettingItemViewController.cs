@@ -99,21 +99,15 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     case SettingItemType.Radio:
                         result = new SettingItemRadioLocalizedViewController(bindedObject, settingItem, parentId);
                         break;
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.RSS:
-                        result = new SettingItemRSSViewController(bindedObject, settingItem, parentId);
+                        result = new global::SettingViewControllers.RssSettingItemViewController(bindedObject, settingItem, parentId);
                         break;
-#endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Account:
-                        result = new SettingItemAccountViewController(bindedObject, settingItem, parentId);
+                        result = new global::SettingViewControllers.AccountSettingItemViewController(bindedObject, settingItem, parentId);
                         break;
-#endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.DateTime:
                         result = new SettingItemDateTimeViewController(bindedObject, settingItem, parentId);
                         break;
-#endif
 #if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.IndicatorComboBox:
                         result = new SettingItemIndicatorComboBoxViewController(bindedObject, settingItem, parentId);

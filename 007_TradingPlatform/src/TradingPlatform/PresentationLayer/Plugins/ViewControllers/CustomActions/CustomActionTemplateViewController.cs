@@ -2,6 +2,8 @@ using System.Windows.Input;
 using TradingPlatform.BusinessLayer.DataBinding;
 using TradingPlatform.BusinessLayer.DataBinding.Extensions;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomActions.Actions;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions.Trading;
+using Dallanix.Plugins.Obveno.CustomActions;
 
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomActions;
 
@@ -247,6 +249,7 @@ public class CustomActionTemplateViewController : TemplateViewController
 
                     break;
                 }
+#if AREA_TABLE // the table renderer (and its row actions) is not in the build yet
             case CustomActionType.ColoringCell:
                 {
                     settingsHolder = new SettingsHolder(FillRowCustomAction.ColoringCellDefaultSettings);
@@ -260,6 +263,7 @@ public class CustomActionTemplateViewController : TemplateViewController
 
                     break;
                 }
+#endif
 
             case CustomActionType.CancelAllOrders:
                 {
@@ -442,6 +446,7 @@ public class CustomActionTemplateViewController : TemplateViewController
 
                     break;
                 }
+#if AREA_TABLE // the table renderer (and its row actions) is not in the build yet
             case CustomActionType.ColoringCell:
                 {
                     actionTemplateViewController = new CloringCellActionTemplateViewController(bindedObject, CustomActionType.ColoringCell, new ActionWrapper(settings), columns, parentId);
@@ -455,21 +460,22 @@ public class CustomActionTemplateViewController : TemplateViewController
 
                     break;
                 }
+#endif
             case CustomActionType.PlaceOrder:
                 {
-                    actionTemplateViewController = new PlaceOrderActionTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
+                    actionTemplateViewController = new OrderEntryCustomActionTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
                     break;
                 }
 
             case CustomActionType.PlaceBuyMarkerOrder:
                 {
-                    actionTemplateViewController = new PlaceMarkerOrderTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
+                    actionTemplateViewController = new PlaceBuyMarketOrderCustomActionTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
                     break;
                 }
 
             case CustomActionType.PlaceSellMarkerOrder:
                 {
-                    actionTemplateViewController = new PlaceMarkerOrderTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
+                    actionTemplateViewController = new PlaceBuyMarketOrderCustomActionTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
                     break;
                 }
 
@@ -486,7 +492,7 @@ public class CustomActionTemplateViewController : TemplateViewController
             case CustomActionType.CloseShortPositions:
             case CustomActionType.ClosePositionBySymbol:
                 {
-                    actionTemplateViewController = new ActionOnlyTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
+                    actionTemplateViewController = new SymbolFilterCustomActionTemplateViewController(bindedObject, actionType, new ActionWrapper(settings), parentId);
                     break;
                 }
 

@@ -295,6 +295,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomAction
         {
             IsCollapsed = false;
 
+#if AREA_TABLE // new rows are row-colouring actions of the table renderer, which is not in the build yet
             if (actionViewControllers.Count < maxActions)
             {
                 // New rows always start as a row-colouring action with a copy of its default
@@ -311,6 +312,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomAction
                 OnAddButtonClicked(false);
                 base.OnValueChanged(null);
             }
+#endif
 
             UpdateAddButtonAvailability();
         }

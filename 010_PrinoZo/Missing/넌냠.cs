@@ -1,0 +1,112 @@
+using PrinoZo;
+using PrinoZo.Misc;
+using PrinoZo.OrderTypes;
+using SoldeZa.API;
+using SoldeZa.API.Models.Authorization;
+using SoldeZa.API.Models.Trading;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace 넌;
+
+/// <summary>
+/// The vendor's trading connection, on the demo or the real server with the user's login (the facade names it
+/// 넌.넌냠; the class is not in the repository): the market data of SoldeZaHistory, plus the user's account and orders.
+/// An order exchanges the selling currency for the buying one: a buy of BTCEUR buys BTC with EUR.
+/// </summary>
+internal class 넌냠 : SoldeZaHistory
+{
+    private string userName;
+
+    public 넌냠(SoldeZaConfig config)
+        : base(config)
+    {
+    }
+
+    /// <summary>Logs in with the user's name and password; the server's refusal is the connection's.</summary>
+    public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
+    {
+        var settings = connectRequestParameters.ConnectionSettings;
+        userName = settings.GetValue<string>(a.u.냯(), LOGIN_PARAMETER_USER);
+        var password = settings.GetValue<string>(a.u.냯(), LOGIN_PARAMETER_PASSWORD);
+
+        HttpClient.DeviceId ??= Guid.NewGuid().ToString("N");
+        var login = GetResultWithoutExceptionHandle(HttpClient.AuthenticationApi.LoginAsync(
+            new SoldeZaLoginRequest { Username = userName, Password = password }, connectRequestParameters.CancellationToken), out var error);
+        if (error != null)
+            return ConnectionResult.CreateFail(error.Message);
+
+        HttpClient.JwtToken = login?.Token;
+        return base.Connect(connectRequestParameters);
+    }
+
+    public override IList<MessageAccount> GetAccounts(CancellationToken token)
+        => new List<MessageAccount> { new() { AccountId = userName, AccountName = userName } };
+
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
+    {
+        new SoldeZaLimitOrderType(tradingPairsForUsers, TimeInForce.GTC),
+        new SoldeZaMarketOrderType(tradingPairsForUsers, TimeInForce.GTC)
+    };
+
+    public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
+    {
+        var orders = GetResultWithoutExceptionHandle(HttpClient.TradingApi.GetOpenOrdersAsync(token), out var error);
+        if (error != null)
+            SendMessage(MessageDealTicket.CreateRefuseDealTicket(error.Message));
+        return (orders ?? Array.Empty<SoldeZaOrder>()).Select(ToOpenOrder).Where(o => o != null).ToList();
+    }
+
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+    {
+        string type = parameters.OrderTypeId == OrderType.Limit ? "limit" : parameters.OrderTypeId == OrderType.Market ? "market" : null;
+        if (type == null || !TryParseProductAndQuoteCurrency(parameters.SymbolId, out var product, out var quote))
+            return TradingOperationResult.CreateError(parameters.RequestId, $"Can't place a {parameters.OrderTypeId} order on {parameters.SymbolId}");
+
+        // A market order is priced at the side it takes: a buy at the ask, a sell at the bid.
+        double price = type == "limit" ? parameters.Price : parameters.Side == Side.Buy ? parameters.Symbol.Ask : parameters.Symbol.Bid;
+        var request = parameters.Side == Side.Buy
+            ? new SoldeZaSendOrderRequest { Type = type, BuyingCurrency = product, SellingCurrency = quote, BuyingQuantity = parameters.Quantity, SellingQuantity = parameters.Quantity * price }
+            : new SoldeZaSendOrderRequest { Type = type, BuyingCurrency = quote, SellingCurrency = product, BuyingQuantity = parameters.Quantity * price, SellingQuantity = parameters.Quantity };
+
+        var order = GetResultWithoutExceptionHandle(HttpClient.TradingApi.SendOrderAsync(request, parameters.CancellationToken), out var error);
+        if (error != null)
+            return TradingOperationResult.CreateError(parameters.RequestId, error.Message);
+
+        if (ToOpenOrder(order) is { } message)
+            SendMessage(message);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, order.OrderId);
+    }
+
+    public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+    {
+        GetResultWithoutExceptionHandle(HttpClient.TradingApi.CancelOrderAsync(parameters.OrderId, parameters.CancellationToken), out var error);
+        if (error != null)
+            return TradingOperationResult.CreateError(parameters.RequestId, error.Message);
+
+        SendMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+    }
+
+    /// <summary>The order as the terminal's open order of its symbol (null where it trades no listed symbol).</summary>
+    private MessageOpenOrder ToOpenOrder(SoldeZaOrder order)
+    {
+        var symbolId = order?.MapToSymbol(symbolMap);
+        if (symbolId == null)
+            return null;
+
+        var side = order.GetSide(symbolId);
+        return new MessageOpenOrder(symbolId)
+        {
+            OrderId = order.OrderId,
+            AccountId = userName,
+            Side = side,
+            OrderTypeId = order.Type == "market" ? OrderType.Market : OrderType.Limit,
+            Price = order.GetPriceByTransactionSide(side),
+            TotalQuantity = order.GetQuantityBySide(side),
+            FilledQuantity = order.GetExecutedQuantityBySide(side),
+            TimeInForce = TimeInForce.GTC,
+            Status = order.ClosedTime.HasValue ? OrderStatus.Filled : OrderStatus.Opened
+        };
+    }
+}
