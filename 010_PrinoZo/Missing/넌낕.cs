@@ -1,12 +1,10 @@
-using TradingPlatform.BusinessLayer.Utils;
-
 namespace 넌;
 
 /// <summary>
-/// The facade's static start (the class is not in the repository): for the core's and the vendor's own file, the
-/// assemblies they reference are loaded from their folders, as the other vendors' starts do before their checks.
+/// The vendor's disguised signature guard (the class is not in the repository), joined to the program's guard: the
+/// file at the path must carry the program's Authenticode signature, else the program ends.
 /// </summary>
 internal static class 넌낕
 {
-    internal static void 낿(string assemblyPath) => LoadAssembly.LoadReferencedAssembly(assemblyPath);
+    internal static void 낿(string assemblyPath) => App.Integrity.SignatureGuard.EnsureSigned(assemblyPath);
 }

@@ -19,15 +19,15 @@ public class BybitVendor : Vendor
     private readonly ExternalMarketDataVendor _externalMarketDataVendor;
 
     /// <summary>
-    /// Referenced assemblies of the API library and of this vendor are loaded before the signature
-    /// check, and all of it runs once per process before the first instance is created.
+    /// The core's file and this vendor's file must carry the program's signature, and both must
+    /// belong to one build; the checks run once per process before the first instance is created.
     /// </summary>
     static BybitVendor()
     {
-        LoadAssembly.LoadReferencedAssembly(typeof(Core).Assembly.Location);
-        LoadAssembly.LoadReferencedAssembly(typeof(BybitVendor).Assembly.Location);
+        App.Integrity.SignatureGuard.EnsureSigned(typeof(Core).Assembly.Location);
+        App.Integrity.SignatureGuard.EnsureSigned(typeof(BybitVendor).Assembly.Location);
 
-        AssemblySignatureVerifier.Verify(typeof(Core).Assembly, typeof(BybitVendor).Assembly);
+        App.Integrity.AssemblyGuard.EnsureSameIdentity(typeof(Core).Assembly, typeof(BybitVendor).Assembly);
     }
 
     public BybitVendor()
