@@ -18,4 +18,5 @@ public enum ComparingType
     DATETIME = DateTime,
     Decimal = 100,
     INTEGER = Integer,
+    Numeric = Double,
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The kinds of history aggregation the platform offers (the user picks one for a chart).</summary>
-public sealed class HistoryAggregationsManager
+public sealed partial class HistoryAggregationsManager
 {
     private readonly List<HistoryAggregation> all = new()
     {

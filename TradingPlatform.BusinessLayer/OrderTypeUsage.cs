@@ -9,4 +9,5 @@ public enum OrderTypeUsage
 
     /// <summary>Used only to close a position (e.g. a stop loss or take profit).</summary>
     CloseOrder = 100,
+    TPnSL = Position,
 }

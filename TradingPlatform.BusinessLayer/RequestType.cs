@@ -13,4 +13,5 @@ public enum RequestType
     GetOptionSeries,
     GetStrikes,
     GetFutureContracts,
+    PlaceMultiOrder,
 }

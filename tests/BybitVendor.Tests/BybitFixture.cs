@@ -1,18 +1,17 @@
 using ExchangeServers;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Integration;
 
 namespace BybitVendor.Tests;
 
 /// <summary>
 /// One replacement Bybit server for all tests, the core initialized from the output folder (which holds the vendor
-/// part), and one connected trading ("local") connection of the vendor's listed connection. The connection's
-/// "REST URL" and "WS URL" settings point the vendor at the server. The vendor's resource texts are not in the
-/// repository: its setting names and selector values are markers made from their names ("{connection}", "{local}").
+/// part), and one connected trading connection served by the vendor's trading implementation (BybitTradingTestVendor;
+/// the core never lists the parts' connections here, as that runs BybitVendor's guard). The connection's "REST URL"
+/// and "WS URL" settings point it at the server. The vendor's resource texts are not in the repository: its setting
+/// names are markers made from their names ("{connection}").
 /// </summary>
 public sealed class BybitFixture : IDisposable
 {
-    public const string VendorName = "Bybit V5";
     public const string ApiKey = "test-key";
     public const string Secret = "test-secret";
 
@@ -24,6 +23,11 @@ public sealed class BybitFixture : IDisposable
         AddInstruments(Server);
         Server.SetBalance("BTC", 2);
 
+        // The implementation connects 064's external history source, which looks its vendor up among all the
+        // program's vendors; describing BybitVendor runs its guard and would end the test host. The core keeps the
+        // first list of vendors it makes: made before the parts are loaded, it is empty, so the history source finds
+        // no vendor and refuses (as it would anyway: its server is not here) and BybitVendor is never described.
+        _ = Core.Instance.Vendors.Vendors;
         Core.Instance.Initialize();
         Connection = CreateConnection(Server, ApiKey, Secret);
         var result = Connection.Connect();
@@ -38,30 +42,27 @@ public sealed class BybitFixture : IDisposable
     }
 
     /// <summary>
-    /// A trading connection made from the connection the vendor lists: spot and linear contracts, with the user's key, on
-    /// that server.
+    /// A trading connection (spot and linear contracts) with the user's key, on that server.
     /// (The vendor names its streams after the vendor, so two of its connections share them on one server.)
     /// </summary>
     public static Connection CreateConnection(BybitServer server, string apiKey, string secret)
     {
-        var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == VendorName);
-        var userSettings = new List<SettingItem>
+        var settings = new List<SettingItem>
         {
             new SettingItemGroup("{connection}", new List<SettingItem>
             {
-                new SettingItemString(Vendor.CONNECTION, "{local}"),
                 new SettingItemString("apiKey", apiKey),
                 new SettingItemPassword("secretKey", new PasswordHolder(secret)),
                 new SettingItemString("REST URL", server.HttpUrl),
                 new SettingItemString("WS URL", server.WsUrl(string.Empty))
-            }),
-            new SettingItemGroup("{trading}", new List<SettingItem>
-            {
-                new SettingItemBoolean("{inverseTrading}", false),
-                new SettingItemBoolean("{optionsTrading}", false)
             })
         };
-        return Core.Instance.Connections.CreateConnection(info, userSettings);
+        return Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        {
+            Name = BybitTradingTestVendor.Name,
+            VendorName = BybitTradingTestVendor.Name,
+            Settings = settings
+        });
     }
 
     public void Dispose()

@@ -6,13 +6,13 @@ namespace SoldeZaVendor.Tests;
 
 /// <summary>
 /// One replacement SoldeZa server for all tests, the core initialized from the output folder (which holds the vendor
-/// part), and one connected demo connection of the vendor's listed connection, logged in as the test user. The
-/// connection's "REST URL" and "WS URL" settings point the vendor at the server. The vendor's texts are hidden
-/// strings that are not decoded: its name, group and connection-kind values are markers ("{냎}", "{냯}", "{납}").
+/// part), and one connected demo connection served by the vendor's demo trading implementation
+/// (SoldeZaDemoTestVendor; the core never lists the parts' connections here, as that runs PrinoZo's guard), logged in
+/// as the test user. The vendor's texts are hidden strings that are not decoded: its settings group is a marker
+/// ("{냯}").
 /// </summary>
 public sealed class SoldeZaFixture : IDisposable
 {
-    public const string VendorName = "{냎}";
     public const string User = "trader";
     public const string Password = "secret-1";
 
@@ -35,28 +35,30 @@ public sealed class SoldeZaFixture : IDisposable
         Server.PublishTick("BTCEUR", 41000, 41010);
         Server.PublishTick("ETHEUR", 2000, 2001);
 
+        SoldeZaDemoTestVendor.Server = new SoldeZa.API.SoldeZaConfig { BaseRestUrl = Server.RestUrl, BaseWebSocketUrl = Server.WebSocketUrl };
         Core.Instance.Initialize();
-        Connection = CreateConnection(Server, User, Password);
+        Connection = CreateConnection(User, Password);
         var result = Connection.Connect();
         Assert.True(result.Success, result.Message);
     }
 
-    /// <summary>A demo (logged-in) connection made from the connection the vendor lists, on that server.</summary>
-    public static Connection CreateConnection(SoldeZaExchangeServer server, string user, string password)
+    /// <summary>A demo (logged-in) connection on the server.</summary>
+    public static Connection CreateConnection(string user, string password)
     {
-        var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == VendorName);
-        var userSettings = new List<SettingItem>
+        var settings = new List<SettingItem>
         {
             new SettingItemGroup("{냯}", new List<SettingItem>
             {
-                new SettingItemString(Vendor.CONNECTION, "{납}"),
                 new SettingItemString(Vendor.LOGIN_PARAMETER_USER, user),
-                new SettingItemPassword(Vendor.LOGIN_PARAMETER_PASSWORD, new PasswordHolder(password)),
-                new SettingItemString("REST URL", server.RestUrl),
-                new SettingItemString("WS URL", server.WebSocketUrl)
+                new SettingItemPassword(Vendor.LOGIN_PARAMETER_PASSWORD, new PasswordHolder(password))
             })
         };
-        return Core.Instance.Connections.CreateConnection(info, userSettings);
+        return Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        {
+            Name = SoldeZaDemoTestVendor.Name,
+            VendorName = SoldeZaDemoTestVendor.Name,
+            Settings = settings
+        });
     }
 
     public void Dispose()

@@ -20,6 +20,9 @@ namespace DeltaVendor
         /// </summary>
         private Vendor _vendor;
         private const string ReferralUrl = "https://india.delta.exchange/?code=REFERRAL_CODE";
+        // The exchange's addresses (empty: the chosen environment's own), so a run can point the vendor elsewhere.
+        internal const string REST_URL = "REST URL";
+        internal const string WS_URL = "WS URL";
 
         /// <summary>
         /// Runs once before first use of the type: both assemblies must pass the signature check
@@ -64,37 +67,37 @@ namespace DeltaVendor
                     SelectItem wsOption = new SelectItem(a.x.냂(),
                         a.x.냂());
                     SelectItem demo = new SelectItem(
-                        label: a.x.낒낒(),
+                        a.x.낒낒(),
                         value: CONNECTION_DEMO);
-                    SelectItem real = new SelectItem(label: a.x.낒낭(),
+                    SelectItem real = new SelectItem(a.x.낒낭(),
                         value: CONNECTION_REAL);
                     // The key, secret and environment fields are enabled only while the second
                     // radio option is selected.
                     SettingItemRelationEnability
                         checkedRelation = new SettingItemRelationEnability(
-                            controlName: CONNECTION,
-                            enableForValue: new object[] { wsOption });
+                            CONNECTION,
+                            new object[] { wsOption });
 
                     return new List<SettingItem>()
                     {
                         new SettingItemGroup(
-                            text: a.x.냬(),
-                            groupItems: new List<SettingItem>
+                            a.x.냬(),
+                            new List<SettingItem>
                             {
                                 new SettingItemRadioLocalized(
-                                    name: CONNECTION,
-                                    selectedItem: restOption,
-                                    items: new List<SelectItem>
+                                    CONNECTION,
+                                    restOption,
+                                    new List<SelectItem>
                                     {
                                         restOption,
                                         wsOption
                                     },
-                                    displayColumns: 0),
+                                    0),
 
                                 new SettingItemString(
-                                    name: a.x.낤(),
-                                    value: string.Empty,
-                                    displayRow: 0)
+                                    a.x.낤(),
+                                    string.Empty,
+                                    0)
                                 {
                                     Text = LocalizationService.key(
                                         key: a.x.낒넌()),
@@ -102,12 +105,12 @@ namespace DeltaVendor
                                 },
 
                                 new SettingItemPassword(
-                                    name: a.x.너(),
-                                    holder: new PasswordHolder(
-                                        text: a.x.낦(),
-                                        toggle: true,
-                                        placeholder: a.x.낦()),
-                                    displayRow: 0)
+                                    a.x.너(),
+                                    new PasswordHolder(
+                                        a.x.낦(),
+                                        true,
+                                        a.x.낦()),
+                                    0)
                                 {
                                     // Shares the same relation as the key field so both
                                     // credentials toggle together.
@@ -117,17 +120,19 @@ namespace DeltaVendor
                                 },
 
                                 new SettingItemSelectorLocalized(
-                                    name: a.x.냣(),
-                                    selectedItem: real,
-                                    items: new List<SelectItem> { demo, real },
-                                    displayRow: 0)
+                                    a.x.냣(),
+                                    real,
+                                    new List<SelectItem> { demo, real },
+                                    0)
                                 {
                                     // Environment defaults to real; only an exact match with
                                     // CONNECTION_DEMO selects the test environment.
                                     Relation = checkedRelation,
-                                }
+                                },
+                                new SettingItemString(REST_URL, string.Empty),
+                                new SettingItemString(WS_URL, string.Empty)
                             },
-                            displayRow: 0)
+                            0)
                     };
                 },
             };
@@ -144,8 +149,8 @@ namespace DeltaVendor
             if (!NetworkInterface.GetIsNetworkAvailable())
             {
                 return ConnectionResult.CreateFail(
-                    locText: LocalizationService._(a.x.낰(), null, a.x.낣()),
-                    settings: null);
+                    LocalizationService._(a.x.낰(), null, a.x.낣()),
+                    null);
             }
 
             IList<SettingItem> settings = connectRequestParameters
@@ -163,8 +168,8 @@ namespace DeltaVendor
             if (string.IsNullOrEmpty(value: connection))
             {
                 return ConnectionResult.CreateFail(
-                    locText: LocalizationService._(
-                        a.x.납(), null, a.x.낣()), settings: null);
+                    LocalizationService._(
+                        a.x.납(), null, a.x.낣()), null);
             }
 
             switch (connection)
@@ -172,8 +177,8 @@ namespace DeltaVendor
                 // Plain connection needs no credentials; only the connection name feeds the info.
                 case var _ when connection == a.x.낷():
                 {
-                    var connectionInfo = new 냎.냎낿(냶.냶넏.낿(connectionName));
-                    _vendor = new 냶.냶낶(connectionInfo);
+                    var connectionInfo = new WebServer.DeltaMarketClient(WithAddresses(냶.냶넏.낿(connectionName), settings));
+                    _vendor = new 냶.DeltaMarketDataVendor(connectionInfo);
 
                     break;
                 }
@@ -188,9 +193,9 @@ namespace DeltaVendor
                     if (string.IsNullOrEmpty(value: apiKey))
                     {
                         return ConnectionResult.CreateFail(
-                            locText: LocalizationService._(
+                            LocalizationService._(
                                 a.x.냭(), null, a.x.낣()),
-                            settings: null);
+                            null);
                     }
 
                     string secretKey =
@@ -200,9 +205,9 @@ namespace DeltaVendor
                     if (string.IsNullOrEmpty(value: secretKey))
                     {
                         return ConnectionResult.CreateFail(
-                            locText: LocalizationService._(
+                            LocalizationService._(
                                 a.x.난(), null, a.x.낣()),
-                            settings: null);
+                            null);
                     }
 
                     // Any value other than CONNECTION_DEMO, including an empty one, counts as
@@ -212,10 +217,10 @@ namespace DeltaVendor
                                 string.Empty,
                                 a.x.냬(), a.x.냣()) ==
                         CONNECTION_DEMO;
-                    var connectionInfo = new 냎.냎납(isTestnet
+                    var connectionInfo = new WebServer.DeltaTradingClient(WithAddresses(isTestnet
                         ? 냶.냶넏.낒(apiKey, secretKey, connectionName)
-                        : 냶.냶넏.낿(apiKey, secretKey, connectionName));
-                    _vendor = new 냶.냶낞(connectionInfo);
+                        : 냶.냶넏.낿(apiKey, secretKey, connectionName), settings));
+                    _vendor = new 냶.DeltaTradingVendor(connectionInfo);
 
                     break;
                 }
@@ -223,15 +228,27 @@ namespace DeltaVendor
                 // An unknown option returns before _vendor is set or subscribed.
                 default:
                     return ConnectionResult.CreateFail(
-                        locText: LocalizationService._(
+                        LocalizationService._(
                             a.x.넎(), null, a.x.낣()),
-                        settings: null);
+                        null);
             }
 
             // Subscribed before Connect so messages raised during connecting are forwarded;
             // Disconnect removes this handler.
             _vendor.NewMessage += OnVendorNewMessage;
             return _vendor.Connect(connectRequestParameters);
+        }
+
+        /// <summary>The endpoints, with the addresses the connection's settings give (where they give one).</summary>
+        private static 냎.VendorConnectionInfo WithAddresses(냎.VendorConnectionInfo info, IList<SettingItem> settings)
+        {
+            var restUrl = settings.GetVisibleValueOrDefault(string.Empty, a.x.냬(), REST_URL);
+            var wsUrl = settings.GetVisibleValueOrDefault(string.Empty, a.x.냬(), WS_URL);
+            return info with
+            {
+                Rest = string.IsNullOrEmpty(restUrl) ? info.Rest : restUrl,
+                Ws = string.IsNullOrEmpty(wsUrl) ? info.Ws : wsUrl
+            };
         }
 
         public override void OnConnected(CancellationToken token)

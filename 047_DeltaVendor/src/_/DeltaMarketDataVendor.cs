@@ -12,10 +12,10 @@ namespace 냶;
 /// Market-data vendor that fills a local cache on Connect and answers symbol, option, history and
 /// subscription requests from that cache. It never places orders.
 /// </summary>
-internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
+internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient vendorConnection) : Vendor
 {
-	private readonly 냎.냎낿 connection = vendorConnection;
-	protected readonly 냶낖 dataCache = new 냶낖();
+	private readonly DeltaVendor.WebServer.DeltaMarketClient connection = vendorConnection;
+	protected readonly SymbolCache dataCache = new SymbolCache();
 
 	public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
 	{
@@ -24,7 +24,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 
 		connectingProgress?.Report(a.x.낸());
 
-		var assets = connection.낭(cancellationToken, out var message);
+		var assets = connection.GetAssets(cancellationToken, out var message);
 
 		// Cancellation is checked before the error text, so a cancelled connect is reported as
 		// cancelled, not failed. The same order is used after the symbol load.
@@ -37,11 +37,11 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		// Assets are cached before symbols are requested. A failure in either step returns before
 		// the connection is opened.
 		foreach (var asset in assets)
-			dataCache.낿(asset);
+			dataCache.AddAsset(asset);
 
 		connectingProgress?.Report(a.x.낽());
 
-		var symbols = connection.낒(cancellationToken, out message);
+		var symbols = connection.GetProducts(cancellationToken, out message);
 
 		if (cancellationToken.IsCancellationRequested)
 			return ConnectionResult.CreateCancelled(a.x.낦());
@@ -50,12 +50,12 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			return ConnectionResult.CreateFail(message);
 
 		foreach (var symbol in symbols)
-			dataCache.낿(symbol);
+			dataCache.AddSymbol(symbol);
 
 		connectingProgress?.Report(a.x.냵());
 
 		// The connection is opened only after both lists are loaded and cached.
-		if (connection.낿(cancellationToken, out message))
+		if (connection.Connect(cancellationToken, out message))
 			return ConnectionResult.CreateSuccess(a.x.낦());
 
 		return ConnectionResult.CreateFail(message);
@@ -69,19 +69,19 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 	{
 		if (connection != null)
 		{
-			connection.낿(new 냶낵(OnMarketData));
+			connection.TradeReceived += new 냶낵(OnMarketData);
 
-			connection.낿(new 냶났(OnMarketData));
+			connection.QuoteReceived += new 냶났(OnMarketData);
 
-			connection.낿(new 냶낡(OnMarketData));
+			connection.MarkPriceReceived += new 냶낡(OnMarketData);
 
-			connection.낿(new 냶낲(OnMarketData));
+			connection.SpotPriceReceived += new 냶낲(OnMarketData);
 
-			connection.낿(new 냶낕(OnMarketData));
+			connection.TickerReceived += new 냶낕(OnMarketData);
 
-			connection.낿(new 냶낢(OnL2OB));
+			connection.OrderBookSnapshotReceived += new 냶낢(OnL2OB);
 
-			connection.낭(new 냶낢(OnL2OB_D));
+			connection.OrderBookUpdateReceived += new 냶낢(OnL2OB_D);
 		}
 
 		base.OnConnected(token);
@@ -93,21 +93,21 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		{
 			// A new delegate compares equal to the one added in OnConnected, because delegate
 			// equality uses the target and method. That lets the same handler be removed here.
-			connection.낒(new 냶낵(OnMarketData));
+			connection.TradeReceived -= new 냶낵(OnMarketData);
 
-			connection.낒(new 냶났(OnMarketData));
+			connection.QuoteReceived -= new 냶났(OnMarketData);
 
-			connection.낒(new 냶낡(OnMarketData));
+			connection.MarkPriceReceived -= new 냶낡(OnMarketData);
 
-			connection.낒(new 냶낲(OnMarketData));
+			connection.SpotPriceReceived -= new 냶낲(OnMarketData);
 
-			connection.낒(new 냶낕(OnMarketData));
+			connection.TickerReceived -= new 냶낕(OnMarketData);
 
-			connection.낒(new 냶낢(OnL2OB));
+			connection.OrderBookSnapshotReceived -= new 냶낢(OnL2OB);
 
-			connection.넌(new 냶낢(OnL2OB_D));
+			connection.OrderBookUpdateReceived -= new 냶낢(OnL2OB_D);
 
-			connection.낿();
+			connection.Disconnect();
 		}
 
 		// The cache is disposed on every disconnect, so it must be rebuilt by the next Connect.
@@ -121,8 +121,8 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		return new PingResult
 		{
 			State = connection.IsConnected ? PingEnum.Connected : PingEnum.Disconnected,
-			PingTime = connection.PingTime,
-			RoundTripTime = connection.RoundTripTime
+			PingTime = connection.PingTime.GetValueOrDefault(),
+			RoundTripTime = connection.RoundTripTime.GetValueOrDefault()
 		};
 	}
 
@@ -190,11 +190,11 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 
 		// Tradable symbols are searched first and index symbols second. When neither is found, the
 		// base lookup decides.
-		if (dataCache.낿(requestParameters.SymbolId, out 냎.냎낰 api_symbol))
+		if (dataCache.TryGetSymbol(requestParameters.SymbolId, out DeltaVendor.API.Products.ProductInfo api_symbol))
 		{
 			OnSymbol(api_symbol, out symbol);
 		}
-		else if (dataCache.낿(requestParameters.SymbolId, out 냎.냎냶 api_index))
+		else if (dataCache.TryGetIndex(requestParameters.SymbolId, out DeltaVendor.API.Entities.DeltaIndex api_index))
 		{
 			OnSymbol(api_index, out symbol);
 		}
@@ -260,13 +260,13 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 	{
 		var symbols = new List<MessageSymbolInfo>();
 
-		foreach (var symbol in dataCache.낿(requestParameters.FilterName))
+		foreach (var symbol in dataCache.SearchSymbols(requestParameters.FilterName))
 		{
 			if (OnSymbol(symbol, out var messageSymbol))
 				symbols.Add(messageSymbol);
 		}
 
-		foreach (var indexSymbol in dataCache.낒(requestParameters.FilterName))
+		foreach (var indexSymbol in dataCache.SearchIndexes(requestParameters.FilterName))
 		{
 			if (OnSymbol(indexSymbol, out var messageSymbol))
 				symbols.Add(messageSymbol);
@@ -317,7 +317,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 	{
 		var historyItems = new List<IHistoryItem>();
 
-		if (!(dataCache.낿(requestParameters.SymbolId, out 냶냙 symbol)))
+		if (!(dataCache.TryGetAnySymbol(requestParameters.SymbolId, out 냶냙 symbol)))
 			return historyItems;
 
 		switch (requestParameters.Aggregation)
@@ -325,13 +325,13 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			case HistoryAggregationTick aggregationTick:
 			{
 				// Tick history is not served for this symbol type, and only Last ticks are served.
-				if (symbol.SymbolType == 냶냜.냇낧)
+				if (symbol.SymbolType == DeltaSymbolType.Index)
 					return historyItems;
 
 				if (aggregationTick.HistoryType != HistoryType.Last)
 					return historyItems;
 
-				var api_trades = connection.낿(symbol, requestParameters.CancellationToken, out var message);
+				var api_trades = connection.GetTrades(symbol, requestParameters.CancellationToken, out var message);
 
 				if (!string.IsNullOrEmpty(message))
 				{
@@ -381,13 +381,13 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 
 				// Mark candles are not served for these two symbol types, and an empty list is
 				// returned for them.
-				if (tradeType == 냶낔.넁냭)
+				if (tradeType == DeltaCandleSource.Mark)
 				{
-					if (symbol.SymbolType == 냶냜.냇낧 || symbol.SymbolType == 냶냜.냇냌)
+					if (symbol.SymbolType == DeltaSymbolType.Index || symbol.SymbolType == DeltaSymbolType.Spot)
 						return historyItems;
 				}
 
-				var trades = connection.낿(symbol, period, tradeType, requestParameters.FromTime, requestParameters.ToTime, requestParameters.CancellationToken, out var message);
+				var trades = connection.GetCandles(symbol, period, tradeType, requestParameters.FromTime, requestParameters.ToTime, requestParameters.CancellationToken, out var message);
 
 				if (!string.IsNullOrEmpty(message))
 				{
@@ -498,7 +498,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 
 	public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
 	{
-		if (!(dataCache.낿(parameters.SymbolId, out 냶냙 symbol)))
+		if (!(dataCache.TryGetAnySymbol(parameters.SymbolId, out 냶냙 symbol)))
 			return;
 
 		switch (parameters.SubscribeType)
@@ -507,7 +507,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			{
 				if (symbol.HasQuotesData)
 				{
-					connection.낿(symbol);
+					connection.SubscribeTicker(symbol);
 				}
 
 				break;
@@ -516,7 +516,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			{
 				if (symbol.HasOrderBookData)
 				{
-					connection.낰(symbol);
+					connection.SubscribeQuotes(symbol);
 				}
 
 				break;
@@ -524,13 +524,13 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			case SubscribeQuoteType.Last:
 			{
 				// Last prices for this symbol type come from a separate stream.
-				if (symbol.SymbolType == 냶냜.냇낧)
+				if (symbol.SymbolType == DeltaSymbolType.Index)
 				{
-					connection.낭(symbol);
+					connection.SubscribeOrderBook(symbol);
 				}
 				else
 				{
-					connection.냶(symbol);
+					connection.SubscribeTrades(symbol);
 				}
 
 				break;
@@ -539,7 +539,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			{
 				if (symbol.HasMarkData)
 				{
-					connection.냯(symbol);
+					connection.SubscribeMarkPrice(symbol);
 				}
 
 				break;
@@ -549,7 +549,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 
 	public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
 	{
-		if (!(dataCache.낿(parameters.SymbolId, out 냶냙 symbol)))
+		if (!(dataCache.TryGetAnySymbol(parameters.SymbolId, out 냶냙 symbol)))
 			return;
 
 		switch (parameters.SubscribeType)
@@ -558,7 +558,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			{
 				if (symbol.HasQuotesData)
 				{
-					connection.낒(symbol);
+					connection.UnsubscribeTicker(symbol);
 				}
 
 				break;
@@ -567,20 +567,20 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			{
 				if (symbol.HasOrderBookData)
 				{
-					connection.낣(symbol);
+					connection.UnsubscribeQuotes(symbol);
 				}
 
 				break;
 			}
 			case SubscribeQuoteType.Last:
 			{
-				if (symbol.SymbolType == 냶냜.냇낧)
+				if (symbol.SymbolType == DeltaSymbolType.Index)
 				{
-					connection.넌(symbol);
+					connection.UnsubscribeOrderBook(symbol);
 				}
 				else
 				{
-					connection.냎(symbol);
+					connection.UnsubscribeTrades(symbol);
 				}
 				break;
 			}
@@ -588,7 +588,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			{
 				if (symbol.HasMarkData)
 				{
-					connection.냬(symbol);
+					connection.UnsubscribeMarkPrice(symbol);
 				}
 
 				break;
@@ -596,7 +596,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		}
 	}
 
-	private void OnMarketData(냶냙 symbol, 냶냷 last)
+	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.Trade last)
 	{
 		base.PushMessage(new Last(symbol.Id, last.Price.GetValueOrDefault(), last.Size, last.Time)
 		{
@@ -604,18 +604,18 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		});
 	}
 
-	private void OnMarketData(냶냙 symbol, 냶낪 quote)
+	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.QuoteUpdate quote)
 	{
 		base.PushMessage(new Quote(symbol.Id, quote.Bid, quote.BidQty, quote.Ask, quote.AskQty, quote.Time));
 	}
 
-	private void OnMarketData(냶냙 symbol, 냶낯 mark)
+	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.PriceUpdate mark)
 	{
 		// The second value is passed as NaN because the mark message carries only one price.
 		base.PushMessage(new Mark(symbol.Id, mark.Time, mark.Price, double.NaN));
 	}
 
-	private void OnMarketData(냶냙 symbol, 냶낱 tick)
+	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.PriceValue tick)
 	{
 		// No time comes with this tick, so the receive time is used, with a size of 0.
 		base.PushMessage(new Last(symbol.Id, tick.Price, 0, Core.Instance.TimeUtils.DateTimeUtcNow));
@@ -625,7 +625,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 	/// Last, size, mark and quote fields are applied only on the first ticker message. Later
 	/// messages update only the daily statistics.
 	/// </summary>
-	private void OnMarketData(냶냙 symbol, 냶냓 ticker, bool isStartData)
+	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.Ticker ticker, bool isStartData)
 	{
 		var bar = new DayBar(symbol.Id, ticker.Time);
 
@@ -641,7 +641,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 				bar.Mark = ticker.MarkPrice.Value;
 
 			// For this symbol type, the index price overrides Close as Last.
-			if (symbol.SymbolType == 냶냜.냇낧)
+			if (symbol.SymbolType == DeltaSymbolType.Index)
 			{
 				if (ticker.SpotIndexPrice.HasValue)
 					bar.Last = ticker.SpotIndexPrice.Value;
@@ -707,7 +707,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 	/// <summary>
 	/// Snapshot handler: the whole book is sent as one DOMQuote, asks first and then bids.
 	/// </summary>
-	private void OnL2OB(냶냙 symbol, 냶냊 depth)
+	private void OnL2OB(냶냙 symbol, DeltaVendor.DeltaOrderBookMessage depth)
 	{
 		var message = new DOMQuote(symbol.Id, depth.Time);
 
@@ -724,7 +724,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 	/// Incremental handler: each changed level is pushed as its own Level2Quote, interleaving asks
 	/// and bids by index. Arrays of unequal length are handled by checking each side's bound.
 	/// </summary>
-	private void OnL2OB_D(냶냙 symbol, 냶냊 depth)
+	private void OnL2OB_D(냶냙 symbol, DeltaVendor.DeltaOrderBookMessage depth)
 	{
 		for (int count = Math.Max(depth.Asks.Length, depth.Bids.Length), i = 0; i < count; i++)
 		{
@@ -742,7 +742,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		}
 	}
 
-	private bool OnSymbol(냎.냎낰 api_symbol, out MessageSymbol symbol)
+	private bool OnSymbol(DeltaVendor.API.Products.ProductInfo api_symbol, out MessageSymbol symbol)
 	{
 		var messageSymbol = new MessageSymbol(api_symbol.Id)
 		{
@@ -772,7 +772,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			SymbolAdditionalInfo = [],
 		};
 
-		if (api_symbol.SymbolType == 냶냜.냇냌)
+		if (api_symbol.SymbolType == DeltaSymbolType.Spot)
 		{
 			messageSymbol.LotSize = 1;
 
@@ -796,7 +796,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			messageSymbol.NotionalValueStep = messageSymbol.LotSize;
 		}
 
-		if (api_symbol.SymbolType == 냶냜.냇냛)
+		if (api_symbol.SymbolType == DeltaSymbolType.Options)
 		{
 			messageSymbol.OptionSerieId = api_symbol.OptionSerieId;
 			messageSymbol.UnderlierId = api_symbol.SpotIndex?.Id;
@@ -850,7 +850,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 			});
 		}
 
-		if (!string.IsNullOrEmpty(api_symbol.냪냧))
+		if (!string.IsNullOrEmpty(api_symbol.ContractUnitCurrency))
 		{
 			messageSymbol.SymbolAdditionalInfo.Add(new AdditionalInfoItem()
 			{
@@ -859,13 +859,13 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 				ToolTipKey = loc._(a.x.났(), null, a.x.냟()),
 				GroupInfo = a.x.냧(),
 				DataType = ComparingType.String,
-				Value = api_symbol.냪냧,
+				Value = api_symbol.ContractUnitCurrency,
 				Hidden = false,
 				SortIndex = 100
 			});
 		}
 
-		if (!string.IsNullOrEmpty(api_symbol.냪냪))
+		if (!string.IsNullOrEmpty(api_symbol.RawNotionalType))
 		{
 			messageSymbol.SymbolAdditionalInfo.Add(new AdditionalInfoItem()
 			{
@@ -874,13 +874,13 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 				ToolTipKey = loc._(a.x.낡(), null, a.x.냟()),
 				GroupInfo = a.x.냧(),
 				DataType = ComparingType.String,
-				Value = api_symbol.냪냪,
+				Value = api_symbol.RawNotionalType,
 				Hidden = false,
 				SortIndex = 100
 			});
 		}
 
-		if (!string.IsNullOrEmpty(api_symbol.냪냸))
+		if (!string.IsNullOrEmpty(api_symbol.DisruptionReason))
 		{
 			messageSymbol.SymbolAdditionalInfo.Add(new AdditionalInfoItem()
 			{
@@ -889,7 +889,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 				ToolTipKey = loc._(a.x.낲(), null, a.x.냟()),
 				GroupInfo = a.x.냧(),
 				DataType = ComparingType.String,
-				Value = api_symbol.냪냸,
+				Value = api_symbol.DisruptionReason,
 				Hidden = false,
 				SortIndex = 100
 			});
@@ -932,7 +932,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		return symbol != null;
 	}
 
-	private bool OnSymbol(냎.냎냶 api_symbol, out MessageSymbol symbol)
+	private bool OnSymbol(DeltaVendor.API.Entities.DeltaIndex api_symbol, out MessageSymbol symbol)
 	{
 		var s = new MessageSymbol(api_symbol.Id)
 		{
@@ -955,7 +955,7 @@ internal class DeltaMarketDataVendor(냎.냎낿 vendorConnection) : Vendor
 		return symbol != null;
 	}
 
-	private bool OnAsset(냶낝 asset, out MessageAsset messageAsset)
+	private bool OnAsset(DeltaAsset asset, out MessageAsset messageAsset)
 	{
 		messageAsset = new MessageAsset()
 		{

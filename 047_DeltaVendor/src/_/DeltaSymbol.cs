@@ -50,9 +50,9 @@ namespace 냶
             }
         }
 
-        private 냶냓 lastTicker;
+        private DeltaVendor.Common.Ticker lastTicker;
 
-        public 냶냓 LastTicker
+        public DeltaVendor.Common.Ticker LastTicker
         {
             get
             {
@@ -64,9 +64,9 @@ namespace 냶
             }
         }
 
-        private 냶낪 lastQuote;
+        private DeltaVendor.Common.QuoteUpdate lastQuote;
 
-        public 냶낪 LastQuote
+        public DeltaVendor.Common.QuoteUpdate LastQuote
         {
             get
             {
@@ -78,9 +78,9 @@ namespace 냶
             }
         }
 
-        private 냶낱 lastSpotPrice;
+        private DeltaVendor.Common.PriceValue lastSpotPrice;
 
-        public 냶낱 LastSpotPrice
+        public DeltaVendor.Common.PriceValue LastSpotPrice
         {
             get
             {
@@ -145,7 +145,7 @@ namespace 냶
         /// Merges an incoming ticker into the stored one and returns true only when a tracked field
         /// changed. The first ticker is stored by reference and always counts as an update.
         /// </summary>
-        internal bool UpdateTicker(냶냓 ticker)
+        internal bool UpdateTicker(DeltaVendor.Common.Ticker ticker)
         {
             bool isDataUpdated = false;
 
@@ -209,9 +209,9 @@ namespace 냶
                     LastTicker.MarkPrice = ticker.MarkPrice;
                 }
 
-                if (ticker.넏낥 != LastTicker.넏낥)
+                if (ticker.Timestamp != LastTicker.Timestamp)
                 {
-                    ticker.넏낥 = LastTicker.넏낥;
+                    ticker.Timestamp = LastTicker.Timestamp;
                 }
 
                 if (ticker.Close != null && ticker.Close != LastTicker.Close)
@@ -239,7 +239,7 @@ namespace 냶
         /// Unlike the ticker merge, quote fields are compared and copied even when the new value is
         /// null or zero. The first quote is stored by reference.
         /// </summary>
-        internal bool UpdateQuote(냶낪 quote)
+        internal bool UpdateQuote(DeltaVendor.Common.QuoteUpdate quote)
         {
             bool isDataUpdated = false;
 
@@ -271,9 +271,9 @@ namespace 냶
                     isDataUpdated = true;
                 }
 
-                if (quote.넏냔 != LastQuote.넏냔)
+                if (quote.Timestamp != LastQuote.Timestamp)
                 {
-                    quote.넏냔 = LastQuote.넏냔;
+                    quote.Timestamp = LastQuote.Timestamp;
                 }
             }
 
@@ -283,7 +283,7 @@ namespace 냶
         /// <summary>
         /// Returns true on the first price or when the price differs. An equal price returns false.
         /// </summary>
-        internal bool UpdateSpotPrice(냶낱 s)
+        internal bool UpdateSpotPrice(DeltaVendor.Common.PriceValue s)
         {
             bool isDataUpdated = false;
 

@@ -8,30 +8,30 @@ namespace 냶;
 /// </summary>
 internal class SymbolCache : IDisposable
 {
-    private readonly IDictionary<string, 냶낝> assets;
-    private readonly IDictionary<string, 냎냶> indexes;
-    private readonly IDictionary<string, 냎낰> spotSymbols;
-    private readonly IDictionary<string, 냎낰> perpetualSymbols;
-    private readonly IDictionary<string, 냎낰> optionSymbols;
+    private readonly IDictionary<string, DeltaAsset> assets;
+    private readonly IDictionary<string, DeltaVendor.API.Entities.DeltaIndex> indexes;
+    private readonly IDictionary<string, DeltaVendor.API.Products.ProductInfo> spotSymbols;
+    private readonly IDictionary<string, DeltaVendor.API.Products.ProductInfo> perpetualSymbols;
+    private readonly IDictionary<string, DeltaVendor.API.Products.ProductInfo> optionSymbols;
     private readonly IDictionary<string, string> symbolIds; //Symbolname로 Id찾기
-    public IEnumerable<냶낝> Assets => assets.Values;
-    public IEnumerable<냎냶> IndexSymbols => indexes.Values;
-    public IEnumerable<냎낰> SpotSymbols => spotSymbols.Values;
-    public IEnumerable<냎낰> PerpetualSymbols => perpetualSymbols.Values;
-    public IEnumerable<냎낰> OptionSymbols => optionSymbols.Values;
+    public IEnumerable<DeltaAsset> Assets => assets.Values;
+    public IEnumerable<DeltaVendor.API.Entities.DeltaIndex> IndexSymbols => indexes.Values;
+    public IEnumerable<DeltaVendor.API.Products.ProductInfo> SpotSymbols => spotSymbols.Values;
+    public IEnumerable<DeltaVendor.API.Products.ProductInfo> PerpetualSymbols => perpetualSymbols.Values;
+    public IEnumerable<DeltaVendor.API.Products.ProductInfo> OptionSymbols => optionSymbols.Values;
     public SymbolCache()
     {
-        assets = new ConcurrentDictionary<string, 냶낝>();
-        indexes = new ConcurrentDictionary<string, 냎냶>();
-        spotSymbols = new ConcurrentDictionary<string, 냎낰>();
-        perpetualSymbols = new ConcurrentDictionary<string, 냎낰>();
-        optionSymbols = new ConcurrentDictionary<string, 냎낰>();
+        assets = new ConcurrentDictionary<string, DeltaAsset>();
+        indexes = new ConcurrentDictionary<string, DeltaVendor.API.Entities.DeltaIndex>();
+        spotSymbols = new ConcurrentDictionary<string, DeltaVendor.API.Products.ProductInfo>();
+        perpetualSymbols = new ConcurrentDictionary<string, DeltaVendor.API.Products.ProductInfo>();
+        optionSymbols = new ConcurrentDictionary<string, DeltaVendor.API.Products.ProductInfo>();
         // Unlike the others this map is a plain Dictionary, so concurrent AddSymbol calls are not
         // synchronized for it, and Dispose leaves it filled.
         symbolIds = new Dictionary<string, string>();
 
     }
-    internal void AddSymbol(냎낰 symbol)
+    internal void AddSymbol(DeltaVendor.API.Products.ProductInfo symbol)
     {
         // Registered before the contract-type switch, so a name maps to its Id even when the
         // contract type matches no case and the symbol lands in no category map.
@@ -42,18 +42,18 @@ internal class SymbolCache : IDisposable
             AddIndex(symbol.SpotIndex);
         switch (symbol.ContractType)
         {
-            case 냶냝.냇낼:
+            case DeltaContractType.PerpetualFutures:
                 perpetualSymbols[(string)symbol.Id] = symbol;
                 symbol.FormattedName = symbol.SymbolName + a.x.낹();
                 break;
-            case 냶냝.냇낱:
+            case DeltaContractType.Spot:
                 spotSymbols[(string)symbol.Id] = symbol;
                 symbol.FormattedName = symbol.UnderlyingAsset.Symbol + a.x.낯() + symbol.QuotingAsset.Symbol + a.x.낪();
                 break;
-            case 냶냝.냇냥:
-            case 냶냝.냇냽:
-            case 냶냝.냇낯:
-            case 냶냝.냇낪:
+            case DeltaContractType.CallOptions:
+            case DeltaContractType.PutOptions:
+            case DeltaContractType.TurboCallOptions:
+            case DeltaContractType.TurboPutOptions:
                 optionSymbols[(string)symbol.Id] = symbol;
                 symbol.FormattedName = symbol.SymbolName;
                 if (symbol.SpotIndex != null)
@@ -70,7 +70,7 @@ internal class SymbolCache : IDisposable
     /// First registration wins: a later index with the same Id is not stored and its FormattedName
     /// is left untouched.
     /// </summary>
-    internal bool AddIndex(냎냶 index)
+    internal bool AddIndex(DeltaVendor.API.Entities.DeltaIndex index)
     {
         if (indexes.ContainsKey((string)index.Id))
             return false;
@@ -81,7 +81,7 @@ internal class SymbolCache : IDisposable
     /// <summary>
     /// Returns false without replacing anything when the Id already exists.
     /// </summary>
-    internal bool AddAsset(냶낝 asset)
+    internal bool AddAsset(DeltaAsset asset)
     {
         if (assets.ContainsKey((string)asset.Id))
             return false;
@@ -93,21 +93,21 @@ internal class SymbolCache : IDisposable
     /// Spot is searched first, then perpetual, then option, so if one Id sat in two maps the spot
     /// entry would be returned.
     /// </summary>
-    internal bool TryGetSymbol(string id, out 냎낰 symbol)
+    internal bool TryGetSymbol(string id, out DeltaVendor.API.Products.ProductInfo symbol)
         => spotSymbols.TryGetValue(id, out symbol) || perpetualSymbols.TryGetValue(id, out symbol) || optionSymbols.TryGetValue(id, out symbol);
-    internal bool TryGetIndex(string id, out 냎냶 index)
+    internal bool TryGetIndex(string id, out DeltaVendor.API.Entities.DeltaIndex index)
         => indexes.TryGetValue(id, out index);
     /// <summary>
     /// Tradable symbols take precedence over indices that share the same Id.
     /// </summary>
     internal bool TryGetAnySymbol(string id, out 냶냙 symbol)
     {
-        if (TryGetSymbol(id, out 냎낰 tradableSymbol))
+        if (TryGetSymbol(id, out DeltaVendor.API.Products.ProductInfo tradableSymbol))
         {
             symbol = tradableSymbol;
             return true;
         }
-        if (TryGetIndex(id, out 냎냶 index))
+        if (TryGetIndex(id, out DeltaVendor.API.Entities.DeltaIndex index))
         {
             symbol = index;
             return true;
@@ -126,7 +126,7 @@ internal class SymbolCache : IDisposable
     /// Linear scan over all assets; the first one with a matching Symbol wins, and the comparison
     /// is ordinal and case-sensitive.
     /// </summary>
-    internal bool TryGetAssetBySymbol(string assetSymbol, out 냶낝 asset)
+    internal bool TryGetAssetBySymbol(string assetSymbol, out DeltaAsset asset)
     {
         asset = assets.Values.FirstOrDefault(item => item.Symbol == assetSymbol);
         return asset != null;
@@ -134,14 +134,14 @@ internal class SymbolCache : IDisposable
     /// <summary>
     /// Asset keys are strings, so the numeric Id is converted with ToString to match them.
     /// </summary>
-    internal bool TryGetAsset(long id, out 냶낝 asset) //id로
+    internal bool TryGetAsset(long id, out DeltaAsset asset) //id로
         => assets.TryGetValue(id.ToString(), out asset);
 
     /// <summary>
     /// Options are not searched here. Evaluation is lazy, so the caller enumerates live concurrent
     /// maps and may see symbols added meanwhile.
     /// </summary>
-    internal IEnumerable<냎낰> SearchSymbols(string searchText)
+    internal IEnumerable<DeltaVendor.API.Products.ProductInfo> SearchSymbols(string searchText)
     {
         foreach (var symbol in SpotSymbols.Concat(PerpetualSymbols))
         {
@@ -151,7 +151,7 @@ internal class SymbolCache : IDisposable
             }
         }
     }
-    internal IEnumerable<냎냶> SearchIndexes(string searchText)
+    internal IEnumerable<DeltaVendor.API.Entities.DeltaIndex> SearchIndexes(string searchText)
     {
         foreach (var index in IndexSymbols)
         {

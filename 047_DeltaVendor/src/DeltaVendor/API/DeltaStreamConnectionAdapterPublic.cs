@@ -15,10 +15,10 @@ internal class DeltaStreamConnectionAdapterPublic : DeltaStreamConnectionAdapter
 
     protected const string Symbol = "symbol";
     protected const string SymbolShort = "s";
-    private readonly DeltaVendor m_sourceVendor;
+    private readonly WebServer.DeltaMarketClient m_sourceVendor;
 
     public DeltaStreamConnectionAdapterPublic(JsonSerializerOptions serializerOptions,
-        DeltaVendor sourceVendor, string vendorName) : base(serializerOptions,
+        WebServer.DeltaMarketClient sourceVendor, string vendorName) : base(serializerOptions,
         vendorName)
     {
         m_sourceVendor = sourceVendor;

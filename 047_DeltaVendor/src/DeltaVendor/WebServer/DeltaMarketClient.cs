@@ -20,7 +20,7 @@ namespace DeltaVendor.WebServer
     /// Forwards REST responses and websocket messages to the platform, and keeps one subscription
     /// record per symbol so that each stream is opened and closed only once.
     /// </summary>
-    internal class DeltaMarketClient : 냶.냶나
+    internal class DeltaMarketClient
     {
         internal event 냶.냶낵 TradeReceived;
 
@@ -40,11 +40,11 @@ namespace DeltaVendor.WebServer
 
         private readonly HttpClient httpClient;
 
-        private readonly IDictionary<냶.냶냙, 냶.냶냾> subscriptionsBySymbol;
+        private readonly IDictionary<냶.냶냙, 냶.DeltaSymbol> subscriptionsBySymbol;
 
-        private readonly IDictionary<string, 냶.냶냾> subscriptionsByStream;
+        private readonly IDictionary<string, 냶.DeltaSymbol> subscriptionsByStream;
 
-        private readonly 냶.냶넅 streamListener;
+        private readonly global::DeltaVendor.API.DeltaStreamListener streamListener;
 
         private IStreamConnectionManager streamConnectionManager;
 
@@ -113,9 +113,9 @@ namespace DeltaVendor.WebServer
             this.settings = connectionSettings;
             this.httpClient = new HttpClient();
             this.httpClient.DefaultRequestHeaders.Add(a.x.낒났(), a.x.낒낡());
-            this.subscriptionsBySymbol = new Dictionary<냶.냶냙, 냶.냶냾>();
-            this.subscriptionsByStream = new Dictionary<string, 냶.냶냾>();
-            this.streamListener = new 냶.냶넅(this.settings.ConnectionName + a.x.낒낲(), this.settings.Ws);
+            this.subscriptionsBySymbol = new Dictionary<냶.냶냙, 냶.DeltaSymbol>();
+            this.subscriptionsByStream = new Dictionary<string, 냶.DeltaSymbol>();
+            this.streamListener = new global::DeltaVendor.API.DeltaStreamListener(this.settings.ConnectionName + a.x.낒낲(), this.settings.Ws);
             // Numbers may be read from JSON strings and are written as strings. Null members are
             // omitted when writing. The custom converters handle the nullable, identifier, boolean
             // and date fields in this exchange's payloads.
@@ -146,7 +146,7 @@ namespace DeltaVendor.WebServer
                 IsReconnectionAllowedPredicate = (key) => true,
                 StreamAdapterFactory = this.CreateStreamAdapter
             });
-            this.streamListener.낿(this.OnStreamMessage);
+            this.streamListener.OnMessageEvent += this.OnStreamMessage;
             this.streamConnectionManager.Error += this.OnStreamError;
             this.streamConnectionManager.Log += this.OnStreamLog;
             this.streamConnectionManager.StreamConnectionDisconnected += this.OnStreamDisconnected;
@@ -163,7 +163,7 @@ namespace DeltaVendor.WebServer
         internal virtual void Disconnect()
         {
             this.IsConnected = false;
-            IDictionary<string, 냶.냶냾> accessor = this.subscriptionsByStream;
+            IDictionary<string, 냶.DeltaSymbol> accessor = this.subscriptionsByStream;
 
             if (accessor != null)
             {
@@ -171,9 +171,9 @@ namespace DeltaVendor.WebServer
             }
             if (this.subscriptionsBySymbol != null)
             {
-                foreach (냶.냶냾 item in this.subscriptionsBySymbol.Values)
+                foreach (냶.DeltaSymbol item in this.subscriptionsBySymbol.Values)
                 {
-                    item.낿();
+                    item.ClearSubscriptions();
                 }
                 this.subscriptionsBySymbol.Clear();
             }
@@ -185,38 +185,38 @@ namespace DeltaVendor.WebServer
             }
             if (this.streamListener != null)
             {
-                this.streamListener.낒(this.OnStreamMessage);
+                this.streamListener.OnMessageEvent -= this.OnStreamMessage;
                 StreamConnectionManager.StreamConnectionManagerFactory.UnregisterListener(this.streamListener);
             }
         }
 
-        internal 냎낰[] GetProducts(CancellationToken cancellationToken, out string error)
+        internal global::DeltaVendor.API.Products.ProductInfo[] GetProducts(CancellationToken cancellationToken, out string error)
         {
             // Products come in pages of this size through LoadAllPages.
             int pageSize = 5000;
-            return this.LoadAllPages<냎낰>(after =>
+            return this.LoadAllPages<global::DeltaVendor.API.Products.ProductInfo>(after =>
             {
-                using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낮()).낿(a.x.낭낿(), (long)pageSize))
+                using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낮()).AddParameter(a.x.낭낿(), (long)pageSize))
                 {
                     if (after != null)
                     {
-                        request.낿(a.x.낭낒(), after);
+                        request.AddParameter(a.x.낭낒(), after);
                     }
                     // Round-trip timing is off here so that bulk paging does not overwrite
                     // RoundTripTime.
-                    return this.SendGetRequest<냎낰[]>(request, cancellationToken, false);
+                    return this.SendGetRequest<global::DeltaVendor.API.Products.ProductInfo[]>(request, cancellationToken, false);
                 }
             }, cancellationToken, out error, null);
         }
 
-        internal 냶.냶낝[] GetAssets(CancellationToken cancellationToken, out string error)
+        internal 냶.DeltaAsset[] GetAssets(CancellationToken cancellationToken, out string error)
         {
             using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낕()))
             {
-                냎낒<냶.냶낝[]> response = this.SendGetRequest<냶.냶낝[]>(request, cancellationToken);
+                DeltaResponse<냶.DeltaAsset[]> response = this.SendGetRequest<냶.DeltaAsset[]>(request, cancellationToken);
                 error = response.FormattedError;
                 // A failed or empty response gives an empty array, with the reason in error.
-                return response.Result ?? Array.Empty<냶.냶낝>();
+                return response.Result ?? Array.Empty<냶.DeltaAsset>();
             }
         }
 
@@ -224,29 +224,29 @@ namespace DeltaVendor.WebServer
         /// Null contractTypes sends no filter. Otherwise the types are joined with commas into one
         /// query value.
         /// </summary>
-        internal 냶.냶냓[] GetTickers(냶.냶냝[] contractTypes, CancellationToken cancellationToken, out string error)
+        internal global::DeltaVendor.Common.Ticker[] GetTickers(DeltaContractType[] contractTypes, CancellationToken cancellationToken, out string error)
         {
             using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낢()))
             {
                 if (contractTypes != null)
                 {
-                    request.낿(a.x.낒낶(), string.Join(',', from x in contractTypes
-                                              select 냶.냶낓.낿(x)));
+                    request.AddParameter(a.x.낒낶(), string.Join(',', from x in contractTypes
+                                              select x.GetEnumMember()));
                 }
-                냎낒<냶.냶냓[]> response = this.SendGetRequest<냶.냶냓[]>(request, cancellationToken);
+                DeltaResponse<global::DeltaVendor.Common.Ticker[]> response = this.SendGetRequest<global::DeltaVendor.Common.Ticker[]>(request, cancellationToken);
                 error = response.FormattedError;
-                return response.Result ?? Array.Empty<냶.냶냓>();
+                return response.Result ?? Array.Empty<global::DeltaVendor.Common.Ticker>();
             }
         }
 
-        internal 냶.냶넂[] GetContractTickers(CancellationToken cancellationToken, out string error)
+        internal global::DeltaVendor.Common.Ticker[] GetContractTickers(CancellationToken cancellationToken, out string error)
         {
             // Limited to a single contract type.
-            using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낢()).낿(a.x.낒낶(), 냶.냶낓.낿(냶.냶냝.냇낼)))
+            using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒낢()).AddParameter(a.x.낒낶(), DeltaContractType.PerpetualFutures.GetEnumMember()))
             {
-                냎낒<냶.냶넂[]> response = this.SendGetRequest<냶.냶넂[]>(request, cancellationToken);
+                DeltaResponse<global::DeltaVendor.Common.Ticker[]> response = this.SendGetRequest<global::DeltaVendor.Common.Ticker[]>(request, cancellationToken);
                 error = response.FormattedError;
-                return response.Result ?? Array.Empty<냶.냶넂>();
+                return response.Result ?? Array.Empty<global::DeltaVendor.Common.Ticker>();
             }
         }
 
@@ -255,44 +255,44 @@ namespace DeltaVendor.WebServer
         /// 2000. The price type picks a symbol prefix. The result is sorted ascending. On
         /// cancellation or failure, whatever was gathered is returned, with the last error.
         /// </summary>
-        internal 냶.냶내[] GetCandles(냶.냶냙 symbol, 냶.냶냠 resolution, 냶.냶낔 priceType, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
+        internal global::DeltaVendor.Common.OhlcBar[] GetCandles(냶.냶냙 symbol, 냶.DeltaResolution resolution, 냶.DeltaCandleSource priceType, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
         {
             error = null;
             DateTime dateTime = from;
             DateTime dateTime1 = to;
-            List<냶.냶내> candles = new List<냶.냶내>();
+            List<global::DeltaVendor.Common.OhlcBar> candles = new List<global::DeltaVendor.Common.OhlcBar>();
             int limit = 2000;
             while (!cancellationToken.IsCancellationRequested)
             {
                 string str;
                 switch (priceType)
                 {
-                    case 냶.냶낔.넁냭:
+                    case 냶.DeltaCandleSource.Mark:
                         {
                             str = string.Concat(a.x.낒낾(), symbol.SymbolName);
                             break;
                         }
-                    case 냶.냶낔.넁너:
+                    case 냶.DeltaCandleSource.Funding:
                         {
                             str = string.Concat(a.x.낒낓(), symbol.SymbolName);
                             break;
                         }
-                    case 냶.냶낔.넁난:
+                    case 냶.DeltaCandleSource.OpenInterest:
                         {
                             str = string.Concat(a.x.낒낻(), symbol.SymbolName);
                             break;
                         }
                     // Any other price type uses the bare symbol name.
-                    case 냶.냶낔.넁낤:
+                    case 냶.DeltaCandleSource.Trades:
                     default:
                         {
                             str = symbol.SymbolName;
                             break;
                         }
                 }
-                using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒냐()).낿(a.x.낒냝(), resolution.GetEnumMember()).낿(a.x.낒냜(), str).낿(a.x.낒냻(), dateTime.ToUnixSeconds()).낿(a.x.낒냁(), dateTime1.ToUnixSeconds()))
+                using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, a.x.낒냐()).AddParameter(a.x.낒냝(), resolution.GetEnumMember()).AddParameter(a.x.낒냜(), str).AddParameter(a.x.낒냻(), dateTime.ToUnixSeconds()).AddParameter(a.x.낒냁(), dateTime1.ToUnixSeconds()))
                 {
-                    냎낒<냶.냶내[]> result = this.SendGetRequest<냶.냶내[]>(request, cancellationToken);
+                    DeltaResponse<global::DeltaVendor.Common.OhlcBar[]> result = this.SendGetRequest<global::DeltaVendor.Common.OhlcBar[]>(request, cancellationToken);
                     error = result.FormattedError;
                     if (!result.IsSuccess || result.Result.Length == 0)
                     {
@@ -314,19 +314,19 @@ namespace DeltaVendor.WebServer
             if (candles.Count > 0)
             {
                 // Pages are concatenated as received, so sorting puts the final array in order.
-                candles.Sort((left, right) => left.넏냱.CompareTo(right.넏냱));
+                candles.Sort((left, right) => left.Time.CompareTo(right.Time));
             }
             return candles.ToArray();
         }
 
-        internal 냶.냶냷[] GetTrades(냶.냶냙 symbol, CancellationToken cancellationToken, out string error)
+        internal global::DeltaVendor.Common.Trade[] GetTrades(냶.냶냙 symbol, CancellationToken cancellationToken, out string error)
         {
             using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, new[] {
                             a.x.낒냱(), symbol.SymbolName}))
             {
-                냎낒<냶.냶냷[]> response = this.SendGetRequest<냶.냶냷[]>(request, cancellationToken);
+                DeltaResponse<global::DeltaVendor.Common.Trade[]> response = this.SendGetRequest<global::DeltaVendor.Common.Trade[]>(request, cancellationToken);
                 error = response.FormattedError;
-                return response.Result ?? Array.Empty<냶.냶냷>();
+                return response.Result ?? Array.Empty<global::DeltaVendor.Common.Trade>();
             }
         }
 
@@ -391,54 +391,55 @@ namespace DeltaVendor.WebServer
             bool sendRequest;
             bool updateMain;
             string str;
-            str = 냎낣.낿(symbol.SymbolName, channel);
+            str = global::DeltaVendor.API.DeltaStreamConnectionAdapterPublic.Concat(symbol.SymbolName, channel);
             // Mark price streams get the same prefix as the first price type uses in GetCandles.
             if (channel == a.x.낒냿())
             {
                 str = string.Concat(a.x.낒낾(), str);
             }
-            StreamConnectionManager.Models.StreamMetadata metadata = new StreamConnectionManager.Models.StreamMetadata();
-            metadata.Name = str;
-            metadata.Topic = channel;
+            StreamConnectionManager.Models.StreamMetadata metadata = new StreamConnectionManager.Models.StreamMetadata
+            {
+            Name = str,
+            Topic = channel };
             if (subscribe)
             {
-                냶.냶냾 subscription;
+                냶.DeltaSymbol subscription;
                 if (!this.subscriptionsBySymbol.TryGetValue(symbol, out subscription))
                 {
-                    subscription = new 냶.냶냾(symbol);
+                    subscription = new 냶.DeltaSymbol(symbol);
                     this.subscriptionsBySymbol[symbol] = subscription;
                 }
                 // Read before the channel is added, so only the first main subscription for a
                 // symbol sets this flag and opens the inner channel.
                 updateMain = !isInner && !subscription.HasMainSubscription;
                 // True only when the channel was not held before this call.
-                sendRequest = !subscription.낿(channel);
-                subscription.낿(metadata, isInner);
+                sendRequest = !subscription.IsSubscribed(channel);
+                subscription.AddSubscription(metadata, isInner);
                 // The stream name is what OnStreamMessage looks up, so it must be registered
                 // before messages for it can arrive.
                 this.subscriptionsByStream[metadata.Name] = subscription;
             }
             else
             {
-                냶.냶냾 subscription;
+                냶.DeltaSymbol subscription;
                 if (!this.subscriptionsBySymbol.TryGetValue(symbol, out subscription))
                 {
                     // Unsubscribing a symbol that was never subscribed does nothing.
                     return;
                 }
-                subscription.낒(metadata, isInner);
+                subscription.RemoveSubscription(metadata, isInner);
                 this.subscriptionsByStream.Remove(metadata.Name);
                 // Read after the removal, so only the last main release for a symbol closes the
                 // inner channel.
                 updateMain = !isInner && !subscription.HasMainSubscription;
                 // True only when no holder of the channel remains after this removal.
-                sendRequest = !subscription.낿(channel);
+                sendRequest = !subscription.IsSubscribed(channel);
                 if (!subscription.HasMainSubscription && !subscription.HasInnerSubscription)
                 {
                     // The record is dropped and released once neither main nor inner channels
                     // remain.
                     this.subscriptionsBySymbol.Remove(symbol);
-                    subscription.낿();
+                    subscription.ClearSubscriptions();
                 }
             }
             if (sendRequest)
@@ -549,44 +550,44 @@ namespace DeltaVendor.WebServer
         /// </summary>
         private void OnStreamMessage(StreamConnectionManager.Models.StreamMetadata metadata, object message)
         {
-            냶.냶냾 subscription;
+            냶.DeltaSymbol subscription;
             if (!this.subscriptionsByStream.TryGetValue(metadata.Name, out subscription))
             {
                 return;
             }
-            냶.냶냷 trade = message as 냶.냶냷;
+            global::DeltaVendor.Common.Trade trade = message as global::DeltaVendor.Common.Trade;
             if (trade != null)
             {
                 this.TradeReceived?.Invoke(subscription.Symbol, trade);
                 return;
             }
-            냶.냶낪 quote = message as 냶.냶낪;
+            global::DeltaVendor.Common.QuoteUpdate quote = message as global::DeltaVendor.Common.QuoteUpdate;
             if (quote != null)
             {
                 // Quotes, spot prices and tickers are raised only when the subscription's check
                 // accepts them. The other message kinds are always forwarded.
-                if (subscription.낿(quote))
+                if (subscription.UpdateQuote(quote))
                 {
                     this.QuoteReceived?.Invoke(subscription.Symbol, quote);
                 }
                 return;
             }
-            냶.냶낯 markPrice = message as 냶.냶낯;
+            global::DeltaVendor.Common.PriceUpdate markPrice = message as global::DeltaVendor.Common.PriceUpdate;
             if (markPrice != null)
             {
                 this.MarkPriceReceived?.Invoke(subscription.Symbol, markPrice);
                 return;
             }
-            냶.냶낱 spotPrice = message as 냶.냶낱;
+            global::DeltaVendor.Common.PriceValue spotPrice = message as global::DeltaVendor.Common.PriceValue;
             if (spotPrice != null)
             {
-                if (subscription.낿(spotPrice))
+                if (subscription.UpdateSpotPrice(spotPrice))
                 {
                     this.SpotPriceReceived?.Invoke(subscription.Symbol, spotPrice);
                 }
                 return;
             }
-            냶.냶냊 orderBook = message as 냶.냶냊;
+            global::DeltaVendor.DeltaOrderBookMessage orderBook = message as global::DeltaVendor.DeltaOrderBookMessage;
             if (orderBook != null)
             {
                 if (orderBook.IsSnapshot)
@@ -599,22 +600,22 @@ namespace DeltaVendor.WebServer
                 }
                 return;
             }
-            냶.냶냓 ticker = message as 냶.냶냓;
+            global::DeltaVendor.Common.Ticker ticker = message as global::DeltaVendor.Common.Ticker;
             if (ticker != null)
             {
                 // Read before the call below, which may store this ticker as LastTicker, so
                 // listeners can tell the first ticker from later ones.
                 bool isFirst = subscription.LastTicker == null;
-                if (subscription.낿(ticker))
+                if (subscription.UpdateTicker(ticker))
                 {
                     this.TickerReceived?.Invoke(subscription.Symbol, ticker, isFirst);
                 }
             }
         }
 
-        protected 냎낒<T> SendGetRequest<T>(DeltaPublicRequestBuilder request, CancellationToken cancellationToken, bool measureRoundTrip = true)
+        protected DeltaResponse<T> SendGetRequest<T>(DeltaPublicRequestBuilder request, CancellationToken cancellationToken, bool measureRoundTrip = true)
         {
-            return this.ExecuteRequest<냎낒<T>>(() => this.httpClient.GetAsync(request.UrlAndQuery, HttpCompletionOption.ResponseHeadersRead, cancellationToken)?.Result, cancellationToken, measureRoundTrip);
+            return this.ExecuteRequest<DeltaResponse<T>>(() => this.httpClient.GetAsync(request.UrlAndQuery, HttpCompletionOption.ResponseHeadersRead, cancellationToken)?.Result, cancellationToken, measureRoundTrip);
         }
 
         /// <summary>
@@ -623,7 +624,7 @@ namespace DeltaVendor.WebServer
         /// plain new T with no error text.
         /// </summary>
         protected T ExecuteRequest<T>(Func<HttpResponseMessage> sendRequest, CancellationToken cancellationToken, bool measureRoundTrip = true)
-        where T : 냶.냶넃, new()
+        where T : 냶.DeltaResponse, new()
         {
             T Result;
             HttpResponseMessage response = null;
@@ -704,7 +705,7 @@ namespace DeltaVendor.WebServer
         /// Any reply passed here marks the client disconnected and records a fixed error message,
         /// which Connect then reports.
         /// </summary>
-        public void 낿(냶.냶넍 reply)
+        public void 낿(냶.DeltaWebSocketResponse reply)
         {
             this.LastErrorMessage = a.x.낒낖();
             this.IsConnected = false;
@@ -715,7 +716,7 @@ namespace DeltaVendor.WebServer
         /// gathered, a page is empty or missing, or the token is cancelled. error keeps only the
         /// last page's FormattedError.
         /// </summary>
-        protected T[] LoadAllPages<T>(Func<string, 냎낒<T[]>> loadPage, CancellationToken cancellationToken, out string error, Action<float> progress = default(Action<float>))
+        protected T[] LoadAllPages<T>(Func<string, DeltaResponse<T[]>> loadPage, CancellationToken cancellationToken, out string error, Action<float> progress = default(Action<float>))
         {
             error = null;
             List<T> items = new List<T>();
@@ -723,7 +724,7 @@ namespace DeltaVendor.WebServer
             string after = null;
             while (hasMore && !cancellationToken.IsCancellationRequested)
             {
-                냎낒<T[]> page = loadPage(after);
+                DeltaResponse<T[]> page = loadPage(after);
                 if (cancellationToken.IsCancellationRequested || page == null)
                 {
                     break;
@@ -765,7 +766,7 @@ namespace DeltaVendor.WebServer
         /// </summary>
         private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateStreamAdapter(string name)
         {
-            return new 냎낣(this.jsonOptions, this, this.settings.ConnectionName);
+            return new global::DeltaVendor.API.DeltaStreamConnectionAdapterPublic(this.jsonOptions, this, this.settings.ConnectionName);
         }
     }
 }

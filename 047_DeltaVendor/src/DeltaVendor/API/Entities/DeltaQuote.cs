@@ -6,7 +6,7 @@ namespace DeltaVendor.API.Entities;
 /// Quote object nested in a ticker, which names sizes ask_size and bid_size instead of ask_qty and
 /// bid_qty.
 /// </summary>
-internal class DeltaQuote : Common.QuoteUpdate
+internal class DeltaQuote : global::DeltaVendor.Common.QuoteUpdate
 {
     private double _askSize;
     /// <summary>

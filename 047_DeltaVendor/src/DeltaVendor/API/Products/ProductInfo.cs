@@ -2,11 +2,12 @@ using System;
 using System.Collections.Generic;
 using DeltaVendor.API.Models;
 using DeltaVendor.API.Common;
+using DeltaVendor.API.Entities;
 using System.Text.Json.Serialization;
 
 namespace DeltaVendor.API.Products
 {
- internal class ProductInfo : SymbolInfoBase
+ internal class ProductInfo : SymbolInfoBase, IVendorSymbol
  {
  private DeltaIdentifier id;
  [JsonPropertyName("id")]
@@ -79,9 +80,9 @@ namespace DeltaVendor.API.Products
  private DateTime? settlementTime;
  [JsonPropertyName("settlement_time")]
  public DateTime? SettlementTime { get => settlementTime ; set => settlementTime = value; }
- private DeltaSpotIndex? spotIndex;
+ private DeltaIndex? spotIndex;
  [JsonPropertyName("spot_index")]
- public DeltaSpotIndex? SpotIndex { get => spotIndex ; set => spotIndex = value; }
+ public DeltaIndex? SpotIndex { get => spotIndex ; set => spotIndex = value; }
  private DeltaAsset? underlyingAsset;
  [JsonPropertyName("underlying_asset")]
  public DeltaAsset? UnderlyingAsset { get => underlyingAsset ; set => underlyingAsset = value; }

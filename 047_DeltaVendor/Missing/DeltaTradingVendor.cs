@@ -1,0 +1,249 @@
+using DeltaVendor;
+using DeltaVendor.WebServer;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace 냶;
+
+/// <summary>
+/// The keyed inner vendor (the part's 냶.냶낞, not in the repository): the market-data vendor plus the user's
+/// account: its balances, working orders and positions, order placing, changing and cancelling, and closing a
+/// position, over DeltaTradingClient. Order and position updates of the private stream become messages.
+/// </summary>
+internal class DeltaTradingVendor : DeltaMarketDataVendor
+{
+    private readonly DeltaTradingClient client;
+    private string accountId;
+
+    public DeltaTradingVendor(DeltaTradingClient client)
+        : base(client)
+    {
+        this.client = client;
+    }
+
+    public override void OnConnected(CancellationToken token)
+    {
+        this.client.OrderReceived += this.OnOrder;
+        this.client.PositionReceived += this.OnPosition;
+        base.OnConnected(token);
+    }
+
+    public override void Disconnect()
+    {
+        this.client.OrderReceived -= this.OnOrder;
+        this.client.PositionReceived -= this.OnPosition;
+        base.Disconnect();
+    }
+
+    public override IList<MessageAccount> GetAccounts(CancellationToken token)
+    {
+        var profile = this.client.GetProfile(token, out var error);
+        if (profile == null)
+        {
+            this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
+            return new List<MessageAccount>();
+        }
+
+        this.accountId = (string)profile.Id;
+        var balance = this.client.GetWalletBalances(token, out _).FirstOrDefault();
+        return new List<MessageAccount>
+        {
+            new MessageCryptoAccount
+            {
+                AccountId = this.accountId,
+                AccountName = profile.AccountName ?? this.accountId,
+                AssetId = balance == null ? null : (string)balance.AssetId,
+                Balance = balance?.Balance ?? 0,
+                NettingType = NettingType.OnePosition
+            }
+        };
+    }
+
+    public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
+        => this.client.GetWalletBalances(token, out _).Select(b => new MessageCryptoAssetBalances
+        {
+            AccountId = this.accountId,
+            AssetId = b.AssetId,
+            TotalBalance = b.Balance ?? 0,
+            AvailableBalance = b.AvailableBalance ?? 0,
+            ReservedBalance = (b.OrderMargin ?? 0) + (b.PositionMargin ?? 0),
+            Equity = b.Balance ?? 0
+        }).ToList<MessageCryptoAssetBalances>();
+
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
+    {
+        new DeltaMarketOrderType(TimeInForce.IOC),
+        new DeltaLimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+        new DeltaStopOrderType(TimeInForce.GTC),
+        new DeltaStopLimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK)
+    };
+
+    public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
+        => this.client.GetOpenOrders(token, out _).Select(this.ToMessage).Where(m => m != null).ToList();
+
+    public override IList<MessageOpenPosition> GetPositions(CancellationToken token)
+        => this.client.GetPositions(token, out _).Where(p => p.IsOpened && p.Size != null).Select(this.ToMessage).ToList();
+
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+    {
+        if (!this.dataCache.TryGetAnySymbol(parameters.SymbolId, out 냶냙 symbol))
+            return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown symbol {parameters.SymbolId}");
+
+        var side = parameters.Side == Side.Buy ? 냶냩.넁넎 : 냶냩.넁냤;
+        var tif = ToDelta(parameters.TimeInForce);
+        DeltaPlaceOrderRequest request = parameters.OrderTypeId switch
+        {
+            OrderType.Market => DeltaPlaceOrderRequest.CreateMarket(symbol, parameters.Quantity, side),
+            OrderType.Limit => DeltaPlaceOrderRequest.CreateLimit(symbol, parameters.Quantity, parameters.Price, side, tif),
+            OrderType.Stop => DeltaPlaceOrderRequest.CreateStopMarket(symbol, parameters.Quantity, parameters.TriggerPrice, side, tif),
+            OrderType.StopLimit => DeltaPlaceOrderRequest.CreateStopLimit(symbol, parameters.Quantity, parameters.TriggerPrice, parameters.Price, side, tif),
+            _ => null
+        };
+        if (request == null)
+            return TradingOperationResult.CreateError(parameters.RequestId, $"Order type {parameters.OrderTypeId} is not supported");
+
+        if (parameters.AdditionalParameters.TryGetValue(a.x.넂(), out bool postOnly) && postOnly)
+            request.IsPostOnly = true;
+        if (parameters.AdditionalParameters.TryGetValue(a.x.냏(), out bool reduceOnly) && reduceOnly)
+            request.ReduceOnly = true;
+        if (!string.IsNullOrEmpty(parameters.Comment))
+            request.ClientOrderId = parameters.Comment;
+
+        var order = this.client.PlaceOrder(request, parameters.CancellationToken, out var error);
+        if (order == null)
+            return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+        this.OnOrder(order);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, (string)order.Id);
+    }
+
+    public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
+    {
+        if (!this.dataCache.TryGetAnySymbol(parameters.SymbolId ?? parameters.Order?.Symbol?.Id, out 냶냙 symbol))
+            return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown symbol {parameters.SymbolId}");
+
+        var request = new OrderModifyRequest(symbol, parameters.OrderId ?? parameters.Order?.Id) { Size = parameters.Quantity };
+        if (!double.IsNaN(parameters.Price))
+            request.LimitPrice = parameters.Price;
+        if (!double.IsNaN(parameters.TriggerPrice))
+            request.StopPrice = parameters.TriggerPrice;
+
+        var order = this.client.ModifyOrder(request, parameters.CancellationToken, out var error);
+        if (order == null)
+            return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+        this.OnOrder(order);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, (string)order.Id);
+    }
+
+    public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+    {
+        if (!this.dataCache.TryGetAnySymbol(parameters.Order?.Symbol?.Id, out 냶냙 symbol))
+            return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown order {parameters.OrderId}");
+
+        var order = this.client.CancelOrder(new OrderCancelRequest(symbol, parameters.OrderId), parameters.CancellationToken, out var error);
+        if (order == null)
+            return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+        this.OnOrder(order);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, (string)order.Id);
+    }
+
+    /// <summary>Closes (all or part of) a position with a reduce-only market order on the other side.</summary>
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
+    {
+        var position = parameters.Position;
+        if (position == null || !this.dataCache.TryGetAnySymbol(position.Symbol?.Id, out 냶냙 symbol))
+            return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown position {parameters.PositionId}");
+
+        var quantity = double.IsNaN(parameters.CloseQuantity) ? position.Quantity : parameters.CloseQuantity;
+        var request = DeltaPlaceOrderRequest.CreateMarket(symbol, quantity, position.Side == Side.Buy ? 냶냩.넁냤 : 냶냩.넁넎);
+        request.ReduceOnly = true;
+
+        var order = this.client.PlaceOrder(request, parameters.CancellationToken, out var error);
+        if (order == null)
+            return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+        this.OnOrder(order);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, (string)order.Id);
+    }
+
+    public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
+        => this.client.GetFills(parameters.From, parameters.To, parameters.CancellationToken, out _).Select(fill => new MessageTrade
+        {
+            TradeId = fill.TradeId,
+            SymbolId = fill.ProductId,
+            AccountId = this.accountId,
+            OrderId = fill.OrderId,
+            Side = fill.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
+            Price = fill.Price ?? double.NaN,
+            Quantity = fill.Size ?? 0,
+            DateTime = fill.Time,
+            Fee = fill.Commission == null ? null : new PnLItem { AssetID = fill.SettlingAssetId, Value = -fill.Commission.Value }
+        }).ToList<MessageTrade>();
+
+    private void OnOrder(DeltaOrder order)
+    {
+        var message = this.ToMessage(order);
+        if (message != null)
+            this.PushMessage(message);
+    }
+
+    private void OnPosition(DeltaPosition position)
+    {
+        if (position.IsOpened && position.Size != null)
+            this.PushMessage(this.ToMessage(position));
+        else
+            this.PushMessage(new MessageClosePosition { PositionId = position.Id });
+    }
+
+    private MessageOpenOrder ToMessage(DeltaOrder order)
+    {
+        if (!this.dataCache.TryGetAnySymbol(order.ProductId, out 냶냙 symbol))
+            return null;
+
+        var stop = order.StopOrderType != 냶낫.None;
+        var limit = order.OrderType == 냶냿.넁냼;
+        var filled = (order.Size ?? 0) - (order.UnfilledSize ?? 0);
+        return new MessageOpenOrder(symbol.Id)
+        {
+            OrderId = order.Id,
+            AccountId = this.accountId,
+            OrderTypeId = stop ? (limit ? OrderType.StopLimit : OrderType.Stop) : (limit ? OrderType.Limit : OrderType.Market),
+            Side = order.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
+            Price = order.LimitPrice ?? double.NaN,
+            TriggerPrice = order.StopPrice ?? double.NaN,
+            TotalQuantity = order.Size ?? 0,
+            FilledQuantity = filled,
+            AverageFillPrice = order.AverageFillPrice ?? double.NaN,
+            TimeInForce = order.TIF switch { 냶넊.Ioc => TimeInForce.IOC, 냶넊.Fok => TimeInForce.FOK, _ => TimeInForce.GTC },
+            Status = order.State switch
+            {
+                냶냗.Closed => OrderStatus.Filled,
+                냶냗.Cancelled => OrderStatus.Cancelled,
+                _ => filled > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened
+            },
+            OriginalStatus = order.StateText,
+            LastUpdateTime = order.UpdatedAt == default ? order.CreateAt : order.UpdatedAt,
+            Comment = order.ClientOrderId
+        };
+    }
+
+    private MessageOpenPosition ToMessage(DeltaPosition position) => new(position.ProductId)
+    {
+        PositionId = position.Id,
+        AccountId = this.accountId,
+        Side = position.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
+        Quantity = Math.Abs(position.Size ?? 0),
+        OpenPrice = position.EntryPrice ?? double.NaN,
+        OpenTime = position.OpenTime,
+        LiquidationPrice = position.LiquidationPrice ?? double.NaN
+    };
+
+    private static 냶넊 ToDelta(TimeInForce timeInForce) => timeInForce switch
+    {
+        TimeInForce.IOC => 냶넊.Ioc,
+        TimeInForce.FOK => 냶넊.Fok,
+        _ => 냶넊.Gtc
+    };
+}

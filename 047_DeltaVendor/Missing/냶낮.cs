@@ -1,0 +1,8 @@
+namespace 냶;
+
+/// <summary>The user's API key and secret for the keyed (trading) connection.</summary>
+internal interface 냶낮
+{
+    string ApiKey { get; }
+    string SecretKey { get; }
+}

@@ -1,0 +1,10 @@
+namespace 냶;
+
+/// <summary>The exchange's REST and WebSocket base addresses a connection uses, its environment and its name.</summary>
+internal interface 냶낾
+{
+    string Rest { get; }
+    string Ws { get; }
+    bool IsTestnet { get; }
+    string ConnectionName { get; }
+}

@@ -1,0 +1,123 @@
+using TradingPlatform.BusinessLayer;
+
+namespace DeltaVendor.Tests;
+
+[Collection(DeltaCollection.Name)]
+public sealed class DeltaVendorTests
+{
+    private readonly DeltaFixture fixture;
+
+    public DeltaVendorTests(DeltaFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    [Fact]
+    public void ConnectsAndDisconnects_WrongKeysRefusedWithTheExchangesMessage()
+    {
+        var connection = BehindGuardDeltaVendor.CreateConnection(fixture.Server.RestUrl, fixture.Server.StreamUrl, DeltaFixture.ApiKey, DeltaFixture.Secret);
+        Assert.True(connection.Connect().Success);
+        Assert.Equal(ConnectionState.Connected, connection.State);
+        connection.Disconnect();
+        Assert.Equal(ConnectionState.Disconnected, connection.State);
+
+        var wrongKey = BehindGuardDeltaVendor.CreateConnection(fixture.Server.RestUrl, fixture.Server.StreamUrl, "other-key", DeltaFixture.Secret).Connect();
+        Assert.False(wrongKey.Success);
+        Assert.Contains("invalid_api_key", wrongKey.Message);
+
+        var wrongSecret = BehindGuardDeltaVendor.CreateConnection(fixture.Server.RestUrl, fixture.Server.StreamUrl, DeltaFixture.ApiKey, "other-secret").Connect();
+        Assert.False(wrongSecret.Success);
+        Assert.Contains("Signature Mismatch", wrongSecret.Message);
+    }
+
+    [Fact]
+    public void ListsSymbols_SearchesAndLooksThemUp()
+    {
+        var symbols = fixture.Connection.BusinessObjects.Symbols;
+        var btc = symbols.Single(s => s.Id == "27");
+        Assert.StartsWith("BTCUSD", btc.Name);
+        Assert.Equal(SymbolType.Swap, btc.SymbolType);
+        Assert.Equal(0.001, btc.LotSize);
+        Assert.Equal(SymbolType.Crypto, symbols.Single(s => s.Id == "30").SymbolType);
+
+        var found = Core.Instance.SearchSymbols(new SearchSymbolsRequestParameters { ConnectionId = fixture.Connection.Id, FilterName = "eth" });
+        Assert.Equal(new[] { "29" }, found.Select(s => s.Id).ToArray());
+        Assert.Same(btc, Core.Instance.GetSymbol(new GetSymbolRequestParameters { SymbolId = "27" }, fixture.Connection.Id));
+        Assert.Null(Core.Instance.GetSymbol(new GetSymbolRequestParameters { SymbolId = "999" }, fixture.Connection.Id));
+    }
+
+    [Fact]
+    public void SubscribedSymbolReceivesQuotesAndTradesOverTheStream()
+    {
+        var eth = fixture.Connection.BusinessObjects.GetSymbol("29");
+        Quote quote = null;
+        Last last = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        LastHandler onLast = (_, l) => last = l;
+        eth.NewQuote += onQuote;
+        eth.NewLast += onLast;
+        try
+        {
+            DeltaFixture.WaitFor(() => fixture.Server.SubscribersOf("l1_orderbook", "ETHUSD") > 0 && fixture.Server.SubscribersOf("all_trades", "ETHUSD") > 0, "the subscriptions");
+            fixture.Server.PublishQuote("ETHUSD", 2000.5, 3, 2001, 4);
+            fixture.Server.AddTrade("ETHUSD", DateTime.UtcNow, 2000.75, 2, true);
+            DeltaFixture.WaitFor(() => quote != null && last != null, "the quote and the trade");
+
+            Assert.Equal((2000.5, 3d, 2001d, 4d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+            Assert.Equal((2000.75, 2d, AggressorFlag.Buy), (last.Price, last.Size, last.AggressorFlag));
+        }
+        finally
+        {
+            eth.NewQuote -= onQuote;
+            eth.NewLast -= onLast;
+        }
+    }
+
+    [Fact]
+    public void LoadsMinuteBarsAggregatedFromTheExchangesTrades()
+    {
+        var btc = fixture.Connection.BusinessObjects.GetSymbol("27");
+        var bars = btc.GetHistory(Period.MIN1, DeltaFixture.HistoryStart, DeltaFixture.HistoryStart.AddMinutes(5)).Cast<HistoryItemBar>().ToArray();
+
+        Assert.Equal(2, bars.Length);
+        Assert.Equal(DeltaFixture.HistoryStart, bars[0].TimeLeft);
+        Assert.Equal((100d, 105d, 100d, 105d, 3d), (bars[0].Open, bars[0].High, bars[0].Low, bars[0].Close, bars[0].Volume));
+        Assert.Equal((103d, 103d, 1d), (bars[1].Open, bars[1].Close, bars[1].Volume));
+    }
+
+    [Fact]
+    public void AccountAndBalances_PlacesAndCancelsAnOrder_MarketOrderOpensAPosition()
+    {
+        var account = fixture.Connection.BusinessObjects.Accounts.Single();
+        Assert.Equal(fixture.Server.UserId.ToString(), account.Id);
+        Assert.Equal(1000, account.Balance);
+
+        var btc = fixture.Connection.BusinessObjects.GetSymbol("27");
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 90, Quantity = 10, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        DeltaFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
+        var order = Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id);
+        Assert.Equal((90d, 10d, Side.Buy), (order.Price, order.TotalQuantity, order.Side));
+
+        // the exchange holds the order's margin (10 contracts of 0.001 BTC at 90 USD)
+        var usd = fixture.Connection.Vendor.GetCryptoAssetBalances(CancellationToken.None).Single(b => b.AssetId == "3");
+        Assert.Equal((1000d, 1000 - 0.9), (usd.TotalBalance, Math.Round(usd.AvailableBalance, 6)));
+
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        DeltaFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the order to leave");
+        Assert.Equal("cancelled", fixture.Server.Orders.Single(o => o["id"]!.ToString() == placed.OrderId)["state"]!.ToString());
+
+        var market = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, market.Status);
+        DeltaFixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", fixture.Connection.Id) != null, "the position");
+        var position = Core.Instance.GetPositionById("BTCUSD", fixture.Connection.Id);
+        Assert.Equal((Side.Buy, 5d, 103d), (position.Side, position.Quantity, position.OpenPrice));
+    }
+}
