@@ -36,8 +36,8 @@ public sealed class DeltaFixture : IDisposable
         Assert.True(result.Success, result.Message);
     }
 
-    public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+    public void WaitFor(Func<bool> condition, string what)
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what + " " + string.Join(" / ", Server.Sessions.Select(s => string.Join(";", (HashSet<string>)s.State.GetValueOrDefault("subscriptions") ?? new HashSet<string>()))));
 
     public void Dispose()
     {

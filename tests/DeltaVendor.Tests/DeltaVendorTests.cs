@@ -58,10 +58,10 @@ public sealed class DeltaVendorTests
         eth.NewLast += onLast;
         try
         {
-            DeltaFixture.WaitFor(() => fixture.Server.SubscribersOf("l1_orderbook", "ETHUSD") > 0 && fixture.Server.SubscribersOf("all_trades", "ETHUSD") > 0, "the subscriptions");
+            fixture.WaitFor(() => fixture.Server.SubscribersOf("l1_orderbook", "ETHUSD") > 0 && fixture.Server.SubscribersOf("all_trades", "ETHUSD") > 0, "the subscriptions");
             fixture.Server.PublishQuote("ETHUSD", 2000.5, 3, 2001, 4);
             fixture.Server.AddTrade("ETHUSD", DateTime.UtcNow, 2000.75, 2, true);
-            DeltaFixture.WaitFor(() => quote != null && last != null, "the quote and the trade");
+            fixture.WaitFor(() => quote != null && last != null, "the quote and the trade");
 
             Assert.Equal((2000.5, 3d, 2001d, 4d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
             Assert.Equal((2000.75, 2d, AggressorFlag.Buy), (last.Price, last.Size, last.AggressorFlag));
@@ -98,7 +98,7 @@ public sealed class DeltaVendorTests
             Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 90, Quantity = 10, TimeInForce = TimeInForce.GTC
         });
         Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
-        DeltaFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
         var order = Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id);
         Assert.Equal((90d, 10d, Side.Buy), (order.Price, order.TotalQuantity, order.Side));
 
@@ -108,7 +108,7 @@ public sealed class DeltaVendorTests
 
         var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
-        DeltaFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the order to leave");
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the order to leave");
         Assert.Equal("cancelled", fixture.Server.Orders.Single(o => o["id"]!.ToString() == placed.OrderId)["state"]!.ToString());
 
         var market = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
@@ -116,7 +116,7 @@ public sealed class DeltaVendorTests
             Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5
         });
         Assert.Equal(TradingOperationResultStatus.Success, market.Status);
-        DeltaFixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", fixture.Connection.Id) != null, "the position");
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", fixture.Connection.Id) != null, "the position");
         var position = Core.Instance.GetPositionById("BTCUSD", fixture.Connection.Id);
         Assert.Equal((Side.Buy, 5d, 103d), (position.Side, position.Quantity, position.OpenPrice));
     }

@@ -526,11 +526,11 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 				// Last prices for this symbol type come from a separate stream.
 				if (symbol.SymbolType == DeltaSymbolType.Index)
 				{
-					connection.SubscribeOrderBook(symbol);
+					connection.SubscribeTrades(symbol);
 				}
 				else
 				{
-					connection.SubscribeTrades(symbol);
+					connection.SubscribeOrderBook(symbol);
 				}
 
 				break;
@@ -576,11 +576,11 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 			{
 				if (symbol.SymbolType == DeltaSymbolType.Index)
 				{
-					connection.UnsubscribeOrderBook(symbol);
+					connection.UnsubscribeTrades(symbol);
 				}
 				else
 				{
-					connection.UnsubscribeTrades(symbol);
+					connection.UnsubscribeOrderBook(symbol);
 				}
 				break;
 			}

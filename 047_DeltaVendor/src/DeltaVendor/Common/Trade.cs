@@ -26,10 +26,10 @@ internal class Trade
     public string SellerRole;
 
     /// <summary>
-    /// A maker buyer means the seller took liquidity, so Sell; otherwise a taker seller gives Buy.
+    /// A maker buyer means the seller took liquidity, so Sell; otherwise a taker buyer gives Buy.
     /// Any other pair, including null roles, gives Unspecified.
     /// </summary>
-    public TradeSide Side => BuyerRole == MakerRole ? TradeSide.Sell : SellerRole == TakerRole ? TradeSide.Buy : TradeSide.Unspecified;
+    public TradeSide Side => BuyerRole == MakerRole ? TradeSide.Sell : BuyerRole == TakerRole ? TradeSide.Buy : TradeSide.Unspecified;
 
     [JsonPropertyName("timestamp")]
     public long Timestamp;
