@@ -5,8 +5,11 @@ using System.Net;
 using System.Threading;
 using System.Net.NetworkInformation;
 using CoinbaseProVendor.API;
+using CoinbaseProVendor.Base;
+using CoinbaseProVendor.Models;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
 
 namespace CoinbaseProVendor
 {
@@ -17,8 +20,8 @@ namespace CoinbaseProVendor
     internal class CoinbaseProVendor : Vendor
     {
         protected CoinbaseClient coinbaseClient;
-        protected Dictionary<string, CoinbaseProduct> coinbaseProducts;
-        protected Dictionary<string, CoinbaseCurrency> coinbaseCurrencies;
+        protected Dictionary<string, CoinbaseProductDetails> coinbaseProducts;
+        protected Dictionary<string, CoinbaseProduct> coinbaseCurrencies;
 
         public event Action<Message> MessageAdded;
 
@@ -32,11 +35,11 @@ namespace CoinbaseProVendor
             coinbaseClient.AddQuote(new Action<ICoinbaseDayBar, bool>(HandleTicker));
             coinbaseClient.AddQuote(new Action<ICoinbaseQuote>(HandleQuote));
             coinbaseClient.AddQuote(new Action<ICoinbaseTrade>(HandleTrade));
-            coinbaseClient.AddQuote(new Action<CoinbaseSnapshot>(HandleSnapshot));
-            coinbaseClient.AddQuote(new Action<CoinbaseOrderbook>(HandleOrderbook));
+            coinbaseClient.AddQuote(new Action<CoinbaseLevel2Snaphot>(HandleSnapshot));
+            coinbaseClient.AddQuote(new Action<CoinbaseLevel2ChangeMessage>(HandleOrderbook));
             coinbaseClient.AddQuote(new Action<string>(HandleError));
-            coinbaseProducts = new Dictionary<string, CoinbaseProduct>();
-            coinbaseCurrencies = new Dictionary<string, CoinbaseCurrency>();
+            coinbaseProducts = new Dictionary<string, CoinbaseProductDetails>();
+            coinbaseCurrencies = new Dictionary<string, CoinbaseProduct>();
         }
 
         public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
@@ -425,7 +428,7 @@ namespace CoinbaseProVendor
             Add(item);
         }
 
-        private void HandleOrderbook(CoinbaseOrderbook book)
+        private void HandleOrderbook(CoinbaseLevel2ChangeMessage book)
         {
             foreach (var change in book.Changes)
             {
@@ -447,7 +450,7 @@ namespace CoinbaseProVendor
             }
         }
 
-        private void HandleSnapshot(CoinbaseSnapshot book)
+        private void HandleSnapshot(CoinbaseLevel2Snaphot book)
         {
             // Each snapshot is sent as a full book. All levels are stamped with local time rather
             // than exchange time.
@@ -474,7 +477,7 @@ namespace CoinbaseProVendor
             MessageAdded?.Invoke(message);
         }
 
-        private MessageAsset ToMessageSymbol(CoinbaseCurrency product)
+        private MessageAsset ToMessageSymbol(CoinbaseProduct product)
         {
             return new MessageAsset
             {
@@ -484,7 +487,7 @@ namespace CoinbaseProVendor
             };
         }
 
-        private MessageSymbol ToMessageSymbol(CoinbaseProduct product)
+        private MessageSymbol ToMessageSymbol(CoinbaseProductDetails product)
         {
             var result = new MessageSymbol(product.Id)
             {

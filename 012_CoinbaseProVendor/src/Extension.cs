@@ -32,7 +32,7 @@ namespace CoinbaseProVendor
         /// </summary>
         public static QuotePriceType ToTerminal(this CoinbaseLevel2Type type)
         {
-            if (type == CoinbaseLevel2Type.Buy)
+            if (type == CoinbaseLevel2Type.Bid)
                 return QuotePriceType.Bid;
             return QuotePriceType.Ask;           
         }

@@ -1,3 +1,5 @@
+using CoinbaseProVendor.Models;
+
 namespace CoinbaseProVendor.Base
 {
     using System.Collections.Generic;
@@ -8,13 +10,13 @@ namespace CoinbaseProVendor.Base
     /// </summary>
     internal class CoinbaseChannelsJsonResponse
     {
-        private CoinbaseChannelsMessageType _type;
+        private CoinbaseSubscriptionType _type;
         private IList<CoinbaseChannels> channels;
 
 
 
         [JsonProperty("type")]
-        public CoinbaseChannelsMessageType Type { get => _type; internal set => _type = value; }
+        public CoinbaseSubscriptionType Type { get => _type; internal set => _type = value; }
         [JsonProperty("channels")]
         public IList<CoinbaseChannels> Channels { get => channels; set => channels = value; }
     }

@@ -1,4 +1,5 @@
 using CoinbaseProVendor.API;
+using CoinbaseProVendor.Models;
 
 namespace CoinbaseProVendor.Base
 {
@@ -16,20 +17,20 @@ namespace CoinbaseProVendor.Base
     {
 
         private string productId;
-        private List<CoinbaseLevel2> bids;
-        private List<CoinbaseLevel2> asks;
+        private List<CoinbaseLevel2Update> bids;
+        private List<CoinbaseLevel2Update> asks;
 
         /// <summary>
         /// Always reports the snapshot type regardless of what the JSON "type" field held.
         /// </summary>
-        public override CoinbaseMessageType Type =>CoinbaseMessageType.l3snapshot;
+        public override CoinbaseMessageType Type =>CoinbaseMessageType.Level2SnapshotNew;
 
         [JsonProperty("product_id")]
         public string ProductId { get => productId; set => productId = value; }
         [JsonProperty("bids")]
-        public List<CoinbaseLevel2> Bids { get => bids; set => bids = value; }
+        public List<CoinbaseLevel2Update> Bids { get => bids; set => bids = value; }
         [JsonProperty("asks")]
-        public List<CoinbaseLevel2> Asks { get => asks; set => asks = value; }
+        public List<CoinbaseLevel2Update> Asks { get => asks; set => asks = value; }
     }
 
     internal class CoinbaseLevel2SnaphotJsonConverter : JsonConverter
@@ -45,8 +46,8 @@ namespace CoinbaseProVendor.Base
             // null.
             var item = new CoinbaseLevel2Snaphot()
             {
-                Asks = new List<CoinbaseLevel2>(),
-                Bids = new List<CoinbaseLevel2>(),
+                Asks = new List<CoinbaseLevel2Update>(),
+                Bids = new List<CoinbaseLevel2Update>(),
             };
 
 
@@ -58,7 +59,7 @@ namespace CoinbaseProVendor.Base
 
             foreach (var part in result["asks"])
             {
-                item.Asks.Add(new CoinbaseLevel2()
+                item.Asks.Add(new CoinbaseLevel2Update()
                 {
                     Type = CoinbaseLevel2Type.Ask,
                     Price = part[0].Value<double>(),
@@ -67,7 +68,7 @@ namespace CoinbaseProVendor.Base
             }
             foreach (var part in result["bids"])
             {
-                item.Bids.Add(new CoinbaseLevel2()
+                item.Bids.Add(new CoinbaseLevel2Update()
                 {
                     Type = CoinbaseLevel2Type.Bid,
                     Price = part[0].Value<double>(),

@@ -1,6 +1,6 @@
 namespace CoinbaseProVendor.Base
 {
-    using CoinbaseProVendor.API;
+    using global::CoinbaseProVendor.API;
 
     /// <summary>
     /// Per-symbol subscription state and the last day bar seen for that symbol.

@@ -1,3 +1,5 @@
+using CoinbaseProVendor.Models;
+
 namespace CoinbaseProVendor.Base
 {
     using Newtonsoft.Json;

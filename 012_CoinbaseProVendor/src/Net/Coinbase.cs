@@ -1,4 +1,6 @@
 using CoinbaseProVendor.API;
+using CoinbaseProVendor.Base;
+using CoinbaseProVendor.Models;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
 using System;
@@ -24,8 +26,8 @@ internal class Coinbase
     public event Action<ICoinbaseQuote> OnQuote;
     public event Action<ICoinbaseTrade> OnTrade;
     public event Action<ICoinbaseDayBar, bool> OnBar;
-    public event Action<CoinbaseLevel2Update> OnLevel2;
-    public event Action<CoinbaseLevel2Snapshot> OnLevel2Snapshot;
+    public event Action<CoinbaseLevel2ChangeMessage> OnLevel2;
+    public event Action<CoinbaseLevel2Snaphot> OnLevel2Snapshot;
     public event Action<string> OnTerminalMessage;
 
     private HttpClient _httpClient;
@@ -39,7 +41,7 @@ internal class Coinbase
         _ping = new Ping();
         _processor = new CoinbaseSubscriptionProcessor();
 
-        _processor.OnRequestReady += OnSubscriptionRequestReady;
+        _processor.GetNewRequests += OnSubscriptionRequestReady;
     }
 
     /// <summary>
@@ -86,7 +88,7 @@ internal class Coinbase
 
         _processor.Stop();
         _coinbaseWebsocket.OnReceived -= OnNetMessageReceived;
-        _processor.OnRequestReady -= OnSubscriptionRequestReady;
+        _processor.GetNewRequests -= OnSubscriptionRequestReady;
 
         _coinbaseWebsocket.Disconnect();
     }
@@ -95,22 +97,22 @@ internal class Coinbase
     /// Only level-2 updates, snapshots and ticker messages are routed. Any other message type is
     /// dropped.
     /// </summary>
-    private void OnNetMessageReceived(CoinbaseNetMessage message)
+    private void OnNetMessageReceived(JsonResponse message)
     {
         switch (message.Type)
         {
-            case CoinbaseWebsocketType.Level2Update:
-                if (message is CoinbaseLevel2Update level2Update)
+            case CoinbaseMessageType.Level2ChangeMessage:
+                if (message is CoinbaseLevel2ChangeMessage level2Update)
                     OnLevel2?.Invoke(level2Update);
                 break;
 
-            case CoinbaseWebsocketType.Level2Snapshot:
-                if (message is CoinbaseLevel2Snapshot level2Snapshot)
+            case CoinbaseMessageType.Level2SnapshotNew:
+                if (message is CoinbaseLevel2Snaphot level2Snapshot)
                     OnLevel2Snapshot?.Invoke(level2Snapshot);
                 break;
 
-            case CoinbaseWebsocketType.Ticker:
-                if (message is not CoinbaseTickerMessage tickerMessage)
+            case CoinbaseMessageType.Ticker:
+                if (message is not CoinbaseDayBarMessage tickerMessage)
                     break;
 
                 // Tickers for products with no entry in the subscriber cache are ignored.
@@ -152,7 +154,7 @@ internal class Coinbase
                         OnTrade?.Invoke(ticker);
                 }
 
-                if (subscriber.UpdateDayBar(tickerMessage))
+                if (subscriber.Update(tickerMessage))
                     OnBar?.Invoke(tickerMessage, isFirstBar);
                 break;
         }
@@ -162,39 +164,39 @@ internal class Coinbase
     /// Turns one queued item into a single-channel request. Last and Quote both map to the ticker
     /// channel. Any other quote type sends a request with no channels.
     /// </summary>
-    private void OnSubscriptionRequestReady(CoinbaseSubscriptionItem item)
+    private void OnSubscriptionRequestReady(CoinbaseSubscribeMessage item)
     {
-        var data = new CoinbaseSubscribeRequest
+        var data = new CoinbaseChannelsJsonResponse
         {
-            Type = item.RequestType == SubscriptionRequestType.Subscribe
-                ? CoinbaseSubscribeRequestType.Subscribe
-                : CoinbaseSubscribeRequestType.Unsubscribe,
-            Channels = new List<CoinbaseChannel>()
+            Type = item.RequestType == CoinbaseRequestType.subscribed
+                ? CoinbaseSubscriptionType.Subscribe
+                : CoinbaseSubscriptionType.Unsubscribe,
+            Channels = new List<CoinbaseChannels>()
         };
 
-        if (item.QuoteType == SubscriptionQuoteType.Last || item.QuoteType == SubscriptionQuoteType.Quote)
+        if (item.QuoteType == CoinbaseQuoteType.last || item.QuoteType == CoinbaseQuoteType.quote)
         {
-            data.Channels.Add(new CoinbaseChannel { Channel = CoinbaseWebsocketType.Ticker, ProductIds = new[] { item.SymbolId } });
+            data.Channels.Add(new CoinbaseChannels { Channel = CoinbaseMessageType.Ticker, ProductIds = new[] { item.SymbolId } });
         }
-        else if (item.QuoteType == SubscriptionQuoteType.Level2)
+        else if (item.QuoteType == CoinbaseQuoteType.level2)
         {
-            data.Channels.Add(new CoinbaseChannel { Channel = CoinbaseWebsocketType.Level2, ProductIds = new[] { item.SymbolId } });
+            data.Channels.Add(new CoinbaseChannels { Channel = CoinbaseMessageType.Level2Snapshot, ProductIds = new[] { item.SymbolId } });
         }
 
         _coinbaseWebsocket.Send(data);
     }
 
-    internal IList<CoinbaseProduct> GetProducts(CancellationToken token, out ErrorMessage error)
+    internal IList<CoinbaseProductDetails> GetProducts(CancellationToken token, out CoinbaseServiceError error)
     {
-        var result = Request<List<CoinbaseProduct>>(Api.Endpoints.Products, token);
+        var result = Request<List<CoinbaseProductDetails>>(Api.Endpoints.Products, token);
 
         error = result.Error;
         return result.Content;
     }
 
-    internal IList<CoinbaseCurrency> GetCurrencies(CancellationToken token, out ErrorMessage error)
+    internal IList<CoinbaseProduct> GetCurrencies(CancellationToken token, out CoinbaseServiceError error)
     {
-        var result = Request<List<CoinbaseCurrency>>(Api.Endpoints.Currencies, token);
+        var result = Request<List<CoinbaseProduct>>(Api.Endpoints.Currencies, token);
 
         error = result.Error;
         return result.Content;
@@ -205,7 +207,7 @@ internal class Coinbase
     /// holds them. Granularity is passed through unchanged.
     /// </summary>
     internal IList<CoinbaseCandle> GetCandles(string symbol, DateTime from, DateTime to, long granularity,
-        CancellationToken token, out ErrorMessage error)
+        CancellationToken token, out CoinbaseServiceError error)
     {
         var result = Request<List<CoinbaseCandle>>(
             $"{Api.Endpoints.Products}/{symbol}{Api.Endpoints.Candles}?" +
@@ -221,7 +223,7 @@ internal class Coinbase
     /// int.MaxValue acts as "not set" for before and after, so that exact value can never be sent
     /// as a cursor.
     /// </summary>
-    internal IList<CoinbaseTrade> GetTrades(string symbol, CancellationToken token, out ErrorMessage error,
+    internal IList<CoinbaseTrade> GetTrades(string symbol, CancellationToken token, out CoinbaseServiceError error,
         long before = int.MaxValue, long after = int.MaxValue, int count = 100)
     {
         // endpoint max value
@@ -241,7 +243,7 @@ internal class Coinbase
         return result.Content;
     }
 
-    internal CoinbaseTicker GetTicker(string symbol, CancellationToken token, out ErrorMessage error)
+    internal CoinbaseTicker GetTicker(string symbol, CancellationToken token, out CoinbaseServiceError error)
     {
         var result = Request<CoinbaseTicker>(Api.Endpoints.Products + "/" + symbol + Api.Endpoints.Ticker, token);
 
@@ -251,32 +253,32 @@ internal class Coinbase
 
     internal void SubscribeLiveQuote(string symbolId, CancellationToken token)
     {
-        _processor.Push(new CoinbaseSubscriptionItem(SubscriptionRequestType.Subscribe, symbolId, SubscriptionQuoteType.Quote));
+        _processor.Push(new CoinbaseSubscribeMessage(CoinbaseRequestType.subscribed, symbolId, CoinbaseQuoteType.quote));
     }
 
     internal void SubscribeLevel2(string symbolId, CancellationToken token)
     {
-        _processor.Push(new CoinbaseSubscriptionItem(SubscriptionRequestType.Subscribe, symbolId, SubscriptionQuoteType.Level2));
+        _processor.Push(new CoinbaseSubscribeMessage(CoinbaseRequestType.subscribed, symbolId, CoinbaseQuoteType.level2));
     }
 
     internal void SubscribeLast(string symbolId, CancellationToken token)
     {
-        _processor.Push(new CoinbaseSubscriptionItem(SubscriptionRequestType.Subscribe, symbolId, SubscriptionQuoteType.Last));
+        _processor.Push(new CoinbaseSubscribeMessage(CoinbaseRequestType.subscribed, symbolId, CoinbaseQuoteType.last));
     }
 
     internal void UnsubscribeLast(string symbolId, CancellationToken token)
     {
-        _processor.Push(new CoinbaseSubscriptionItem(SubscriptionRequestType.Unsubscribe, symbolId, SubscriptionQuoteType.Last));
+        _processor.Push(new CoinbaseSubscribeMessage(CoinbaseRequestType.unsubscribed, symbolId, CoinbaseQuoteType.last));
     }
 
     internal void UnsubscribeLevel2(string symbolId, CancellationToken token)
     {
-        _processor.Push(new CoinbaseSubscriptionItem(SubscriptionRequestType.Unsubscribe, symbolId, SubscriptionQuoteType.Level2));
+        _processor.Push(new CoinbaseSubscribeMessage(CoinbaseRequestType.unsubscribed, symbolId, CoinbaseQuoteType.level2));
     }
 
     internal void UnsubscribeLiveQuote(string symbolId, CancellationToken token)
     {
-        _processor.Push(new CoinbaseSubscriptionItem(SubscriptionRequestType.Unsubscribe, symbolId, SubscriptionQuoteType.Quote));
+        _processor.Push(new CoinbaseSubscribeMessage(CoinbaseRequestType.unsubscribed, symbolId, CoinbaseQuoteType.quote));
     }
 
     /// <summary>
@@ -301,7 +303,7 @@ internal class Coinbase
     /// body is deserialized straight from the stream, and a JSON error there propagates to the
     /// caller.
     /// </summary>
-    private Result<TResult> Request<TResult>(string endPoint, CancellationToken token)
+    private CoinbaseWebsocketResult<TResult> Request<TResult>(string endPoint, CancellationToken token)
     {
         // Combining with an absolute base Uri means an endpoint starting with "/" replaces any
         // path in the base URL.
@@ -309,11 +311,11 @@ internal class Coinbase
         var request = new HttpRequestMessage(HttpMethod.Get, url);
 
         var response = _httpClient.Send(request, token);
-        var result = new Result<TResult>();
+        var result = new CoinbaseWebsocketResult<TResult>();
 
         if (!response.IsSuccessStatusCode)
         {
-            result.Error = new ErrorMessage
+            result.Error = new CoinbaseServiceError
             {
                 ErrorMessage = response.ReasonPhrase,
                 StatusCode = (int)response.StatusCode

@@ -2,6 +2,7 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
 using System;
 using WebSocket4Net;
+using CoinbaseProVendor.Base;
 
 namespace CoinbaseProVendor.Net
 {
@@ -12,7 +13,7 @@ namespace CoinbaseProVendor.Net
     internal class CoinbaseWebsocket(string url)
     {
         public WebSocketState State => _socket.State;
-        public event Action<CoinbaseNetMessage> OnReceived;
+        public event Action<JsonResponse> OnReceived;
 
         private readonly WebSocketWrapper _socket = new(url);
         private readonly CoinbaseWebsocketMessageProcessor _messageProcessor = new();
@@ -59,7 +60,7 @@ namespace CoinbaseProVendor.Net
         /// Serialization and send failures are logged and swallowed, so callers get no failure
         /// signal.
         /// </summary>
-        internal void Send(CoinbaseSubscribeRequest request)
+        internal void Send(CoinbaseChannelsJsonResponse request)
         {
             try
             {
@@ -97,7 +98,7 @@ namespace CoinbaseProVendor.Net
         {
         }
 
-        private void _processor_OnReceived(CoinbaseNetMessage message)
+        private void _processor_OnReceived(JsonResponse message)
         {
             OnReceived?.Invoke(message);
         }
