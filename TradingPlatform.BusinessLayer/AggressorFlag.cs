@@ -11,4 +11,6 @@ public enum AggressorFlag
     Unknown,
     BuyAgressorFlag = Buy,
     SellAgressorFlag = Sell,
+    BuyAggressor = Buy,
+    SellAggressor = Sell,
 }

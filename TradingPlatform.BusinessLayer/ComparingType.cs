@@ -19,4 +19,6 @@ public enum ComparingType
     Decimal = 100,
     INTEGER = Integer,
     Numeric = Double,
+    @double = Double,
+    Boolean = Bool,
 }

@@ -7,4 +7,6 @@ public enum DeltaCalculationType
     TickDirection,
     /// <summary>Delta from the volume of each side.</summary>
     Volume = 100,
+    /// <summary>Delta from the price of the underlying asset.</summary>
+    UnderlyingAssetPrice,
 }

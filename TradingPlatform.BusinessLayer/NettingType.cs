@@ -12,4 +12,5 @@ public enum NettingType
     Hedge = MultiPosition,
     /// <summary>The positions are not netted by a rule of the exchange (the user chooses).</summary>
     Manual = 100,
+    Hedging = MultiPosition,
 }

@@ -12,4 +12,5 @@ public enum OrderStatus
     Unspecified,
     Rejected = Refused,
     None = Unspecified,
+    Open = Opened,
 }

@@ -9,4 +9,6 @@ public enum PingEnum
     OK = Connected,
     /// <summary>The server answers, but its service is down.</summary>
     OutOfService = 100,
+    /// <summary>The vendor could not measure the ping.</summary>
+    UnableToMeasurePing,
 }

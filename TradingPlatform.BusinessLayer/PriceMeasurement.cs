@@ -5,4 +5,5 @@ public enum PriceMeasurement
 {
     Absolute,
     Offset,
+    Relative = Offset,
 }

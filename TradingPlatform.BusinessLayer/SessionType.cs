@@ -7,4 +7,6 @@ public enum SessionType
     PreMarket,
     PostMarket,
     Other,
+    /// <summary>The exchange's clearing (settlement) period.</summary>
+    Clearing,
 }

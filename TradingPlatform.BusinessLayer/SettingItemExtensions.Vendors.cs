@@ -6,7 +6,7 @@ public static partial class SettingItemExtensions
     /// The value of the setting reached by the path (group names, then the item's name) as T, or the given default where
     /// the path breaks or the value is of another kind. A password setting gives its password text.
     /// </summary>
-    public static T GetValueOrDefault<T>(this IList<SettingItem> items, T defaultValue, string[] path)
+    public static T GetValueOrDefault<T>(this IList<SettingItem> items, T defaultValue, params string[] path)
     {
         var item = items.GetItemByPath(path);
         if (item == null)

@@ -9,4 +9,6 @@ public enum SubscribeQuoteType
     Mark,
     Level1 = Quote,
     BidAsk = Level2,
+    LevelLast = Last,
+    MarkPrice = Mark,
 }

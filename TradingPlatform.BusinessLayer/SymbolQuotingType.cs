@@ -8,4 +8,8 @@ public enum SymbolQuotingType
     Fixed,
     /// <summary>Quantities are in the product asset, prices in the quoting asset.</summary>
     Quote = 100,
+    /// <summary>Prices are per one unit of the product.</summary>
+    CentsPerUnit,
+    /// <summary>Quantities are in ticks: one unit is worth TickCost per TickSize of price.</summary>
+    Ticks,
 }

@@ -26,4 +26,5 @@ public enum SymbolType
     Index = Indexes,
     Stock = Equities,
     CryptoFuture = 100,
+    SyntheticForex,
 }

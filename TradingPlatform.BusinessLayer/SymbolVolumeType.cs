@@ -7,4 +7,6 @@ public enum SymbolVolumeType
     Volume,
     /// <summary>The number of trades.</summary>
     Ticks,
+    /// <summary>The traded quantity, in units of the product.</summary>
+    Units = Volume,
 }

@@ -13,4 +13,5 @@ public enum TimeInForce
     GoodTillCancel = GTC,
     ImmediateOrCancel = IOC,
     FillOrKill = FOK,
+    GoodTillDate = GTD,
 }

@@ -8,4 +8,7 @@ public class TradesHistoryMetadata
 
     /// <summary>Trades of one symbol can be loaded alone.</summary>
     public bool AllowSingleSymbolLoading { get; set; }
+
+    /// <summary>Trades are loaded from the start of the current trading day.</summary>
+    public bool LoadTradesFromCurrentTradingDate { get; set; }
 }

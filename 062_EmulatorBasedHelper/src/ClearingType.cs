@@ -8,5 +8,9 @@ public enum ClearingType
     None,
     Close,
     Swap,
-    Delivery
+    Delivery,
+    // The names 008's clearing managers use.
+    Cash = None,
+    VariationMargin = Close,
+    FutureDelivered = Delivery,
 }

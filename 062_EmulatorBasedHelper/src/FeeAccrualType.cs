@@ -6,5 +6,8 @@ namespace EmulatorBasedHelper;
 public enum FeeAccrualType
 {
     PerSide,        // commission is accrued for each side of a trade (open and close)
-    PerRound        // commission is accrued once per trade (open and close)
+    PerRound,       // commission is accrued once per trade (open and close)
+    // The names 008's fee calculators use.
+    Volume = PerSide,
+    TurnOver = PerRound,
 }

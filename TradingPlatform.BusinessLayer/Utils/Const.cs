@@ -6,6 +6,9 @@ public static class Const
     /// <summary>The folder the program runs from (where its parts are).</summary>
     public static string EXECUTING_FOLDER => AppContext.BaseDirectory;
 
+    /// <summary>The program's folder for temporary files (under the system's temp folder).</summary>
+    public static string TEMP_PATH => Path.Combine(Path.GetTempPath(), "TradingPlatform");
+
     // Names of the program's own folders and setting keys; their texts are not in the repository, so each is a marker
     // made from its name.
     public const string SETTINGS_FOR_SYMBOL = "{Const.SETTINGS_FOR_SYMBOL}";

@@ -30,7 +30,7 @@ public readonly struct Interval<T> : IEquatable<Interval<T>>
     public override string ToString() => this.IsEmpty ? "[]" : $"[{this.From} - {this.To}]";
 }
 
-public static class IntervalExtensions
+public static partial class IntervalExtensions
 {
     /// <summary>
     /// Splits a time range into consecutive pieces of at most step, oldest first. The pieces are cut from the start

@@ -14,10 +14,10 @@ namespace TradingEmulator
         DayBar UpdateByHistory(HistoryHolder holder);
     }
 }
-namespace TradingEmulator.Core
+namespace TradingEmulator.TradingSimulationWithExternalSorce
 {
     interface IQuoteProcessor
     {
-        void ProcessQuote(MessageQuote quote);
+        void Process(MessageQuote quote);
     }
 }

@@ -3,10 +3,11 @@ using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using 낒;
+using TradingEmulator.EmulatorApi;
 
 namespace TradingEmulator;
 
-internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, 낒냬 owner, string id)
+internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCalculator owner, string id)
 	: 낒낒(symbol, owner, id)
 {
 	private readonly HedgeLeg buyLeg = new HedgeLeg
@@ -105,7 +106,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, 낒냬
 				Quantity = (double)closedQuantity,
 				Side = side
 			}, 냼넍);
-			double fee = 냼냅?.낿((double)closedQuantity, trade.PositionImpactType, trade.Price) ?? 0.0;
+			double fee = 냼냅?.CalculateFee((double)closedQuantity, trade.PositionImpactType, trade.Price) ?? 0.0;
 			string quotingCurrencyAssetID = 냼넍.QuotingCurrencyAssetID;
 			trade.GrossPnl = new PnLItem
 			{
@@ -139,7 +140,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, 낒냬
 				Size = trade.Quantity
 			});
 			trade.PositionImpactType = PositionImpactType.Open;
-			double fee = 냼냅?.낿(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0.0;
+			double fee = 냼냅?.CalculateFee(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0.0;
 			trade.Fee = new PnLItem
 			{
 				Value = fee,

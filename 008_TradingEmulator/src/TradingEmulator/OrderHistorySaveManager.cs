@@ -69,7 +69,7 @@ namespace TradingEmulator
         {
             return new OrdersHistoryInterval
             {
-                OrdersHistory = _all.Where(n => n.LastUpdateTime >= from).Where(n => n.LastUpdateTime < to).ToArray()
+                OrdersHistory = _all.Where(n => n.LastUpdateTime >= from).Where(n => n.LastUpdateTime < to).ToList()
             };
         }
 

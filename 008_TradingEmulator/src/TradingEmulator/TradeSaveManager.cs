@@ -68,7 +68,7 @@ namespace TradingEmulator
         {
             return new UserTradesInterval()
             {
-                Trades = messageQueue.Where(x => x.DateTime >= from).Where(x => x.DateTime < to).ToArray()
+                Trades = messageQueue.Where(x => x.DateTime >= from).Where(x => x.DateTime < to).ToList()
             };
         }
 

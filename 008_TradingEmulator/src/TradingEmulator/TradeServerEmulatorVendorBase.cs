@@ -13,6 +13,7 @@ using TradingPlatform.BusinessLayer.Utils.UserTradesLocalStorage;
 using TradingPlatform.BusinessLayer.Utils.Storage;
 using TradingEmulator.AccountInfo;
 using TradingEmulator.CrosssRates;
+using TradingEmulator.EmulatorApi;
 
 namespace TradingEmulator
 {
@@ -20,10 +21,10 @@ namespace TradingEmulator
 	/// Emulated broker base. It serves snapshot data, routes orders to per-symbol order holders,
 	/// and tracks positions per symbol and account.
 	/// </summary>
-	public abstract class TradeServerEmulatorVendorBase : Vendor, 낿.냅, 낿.넍
+	public abstract class TradeServerEmulatorVendorBase : Vendor, 낿.냅, TradingEmulator.Common.ICurrentTimeProvider
 	{
 		protected readonly ConcurrentDictionary<string, Quote> lastQuote;
-		private protected readonly ConcurrentDictionary<string, 낿.낞> orderHolders = new ConcurrentDictionary<string, 낿.낞>();
+		private protected readonly ConcurrentDictionary<string, 낿.OrderMatchingEngine> orderHolders = new ConcurrentDictionary<string, 낿.OrderMatchingEngine>();
 		private readonly ConcurrentDictionary<string, 낒.낒낒> positionHolders = new ConcurrentDictionary<string, 낒.낒낒>();
 		private readonly ConcurrentDictionary<string, List<낒.낒낒>> accountPositionHolders = new ConcurrentDictionary<string, List<낒.낒낒>>();
 		private protected readonly ConcurrentDictionary<string, ConcurrentDictionary<string, 낒.낒낒>> symbolPositionHolders = new ConcurrentDictionary<string, ConcurrentDictionary<string, 낒.낒낒>>();
@@ -36,7 +37,7 @@ namespace TradingEmulator
 		protected readonly SnapshotWrapper dataSource = new SnapshotWrapper();
 		protected readonly ConcurrentDictionary<string, AccountInfoCalculatorBase> AccountInfoCalculatorsCache = new ConcurrentDictionary<string, AccountInfoCalculatorBase>();
 		protected CrossRatesHolder crossRatesHolder;
-		private readonly ConcurrentDictionary<string, 낒.낒낙> feeCalculators = new ConcurrentDictionary<string, 낒.낒낙>();
+		private readonly ConcurrentDictionary<string, FeeCalculator> feeCalculators = new ConcurrentDictionary<string, FeeCalculator>();
 		private string pathToTempFolder;
 
 		protected TradeSaveManager tradesCache;
@@ -153,7 +154,7 @@ namespace TradingEmulator
 			// Every asset is registered with the cross-rate holder before the list is returned.
 			if (crossRatesHolder != null)
 				foreach (var item in assets)
-					crossRatesHolder.낿(item.Id);
+					crossRatesHolder.AddMissingCurrency(item.Id);
 
 			return assets.ToList();
 		}
@@ -166,9 +167,9 @@ namespace TradingEmulator
 			// id.
 			foreach (var messageAccount in dataSource.SnapshotData.AccountMessages)
 			{
-				var accountInfoCalculator = new 낒.낒냼(messageAccount, crossRatesHolder);
+				var accountInfoCalculator = new CalculatorA(messageAccount, crossRatesHolder);
 				accountInfoCalculator.NewMessage += OnNewMessage;
-				accountInfoCalculator.낿(OnAccountStopOut);
+				accountInfoCalculator.StopOutMarginEventHandler += OnAccountStopOut;
 				AccountInfoCalculatorsCache[messageAccount.AccountId] = accountInfoCalculator;
 
 				var calculatorAccountMsgs = accountInfoCalculator.GenerateNewAccountMsg();
@@ -180,7 +181,7 @@ namespace TradingEmulator
 			if (dataSource.SnapshotData.CryptoAccounts != null)
 				foreach (var messageAccount in dataSource.SnapshotData.CryptoAccounts)
 				{
-					var accountCalculator = new 낒.낒넄(dataSource.SnapshotData.AssetBalances.Where(a => a.AccountId == messageAccount.AccountId).ToList());
+					var accountCalculator = new CryptoAccountInfoCalculator(dataSource.SnapshotData.AssetBalances.Where(a => a.AccountId == messageAccount.AccountId).ToList());
 					accountCalculator.NewMessage += OnNewMessage;
 					AccountInfoCalculatorsCache[messageAccount.AccountId] = accountCalculator;
 					accounts.Add(messageAccount);
@@ -226,7 +227,7 @@ namespace TradingEmulator
 				// Fee info is appended onto the snapshot's own symbol messages in place.
 				if (this.feeCalculators.TryGetValue(symbolInfo.Id, out var feeCalculator))
 				{
-					var item = feeCalculator.낿(symbolInfo.QuotingCurrencyAssetID);
+					var item = feeCalculator.GetAdditionalInfo(symbolInfo.QuotingCurrencyAssetID);
 					(symbolInfo.SymbolAdditionalInfo ??= new List<AdditionalInfoItem>()).Add(item);
 				}
 			}
@@ -399,7 +400,7 @@ namespace TradingEmulator
 			// A request that 낒.낒넌.낿 flags is bound to the oldest open position on the opposite
 			// side, ordered by OpenTime. If no such position exists, it is refused. Only this
 			// branch runs ValidateOrder inside PlaceOrder.
-			if (낒.낒넌.낿(orderRequest))
+			if (OrderAdditionalSettings.GetFlag(orderRequest))
 			{
 				var oppositeSide = orderRequest.Side == Side.Buy ? Side.Sell : Side.Buy;
 				var openPosition = positionHolder.AllPositions.OrderBy(p => p.OpenTime).FirstOrDefault(p => p.Side == oppositeSide);
@@ -426,17 +427,17 @@ namespace TradingEmulator
 
 				AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-				orderHolder = new 낿.낞(this, AccountInfoCalculatorsCache, symbol, this);
+				orderHolder = new 낿.OrderMatchingEngine(this, AccountInfoCalculatorsCache, symbol, this);
 
-				orderHolder.낿(OnNewQuote);
-				orderHolder.낿(OnNewTrade);
-				orderHolder.낿(OnNewOrderHistory);
-				orderHolder.낿(OnNewMessage);
+				orderHolder.NewQuote += OnNewQuote;
+				orderHolder.NewTrade += OnNewTrade;
+				orderHolder.NewOrderHistory += OnNewOrderHistory;
+				orderHolder.NewMessage += OnNewMessage;
 
 				orderHolders[orderRequest.SymbolId] = orderHolder;
 			}
 
-			var orderId = orderHolder.낿(orderRequest);
+			var orderId = orderHolder.EnqueueRequest(orderRequest);
 			return TradingOperationResult.CreateSuccess(orderRequest.RequestId, orderId);
 		}
 
@@ -480,12 +481,12 @@ namespace TradingEmulator
 
 						AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-						orderHolder = new 낿.낞(this, AccountInfoCalculatorsCache, symbol, this);
+						orderHolder = new 낿.OrderMatchingEngine(this, AccountInfoCalculatorsCache, symbol, this);
 
-						orderHolder.낿(OnNewQuote);
-						orderHolder.낿(OnNewTrade);
-						orderHolder.낿(OnNewOrderHistory);
-						orderHolder.낿(OnNewMessage);
+						orderHolder.NewQuote += OnNewQuote;
+						orderHolder.NewTrade += OnNewTrade;
+						orderHolder.NewOrderHistory += OnNewOrderHistory;
+						orderHolder.NewMessage += OnNewMessage;
 
 						orderHolders[parameters.OrderParameters[0].SymbolId] = orderHolder;
 					}
@@ -543,7 +544,7 @@ namespace TradingEmulator
 						}
 					}
 
-					orderHolder.낿(parameters);
+					orderHolder.EnqueueRequest(parameters);
 
 					return TradingOperationResult.CreateSuccess(parameters.RequestId);
 
@@ -561,7 +562,7 @@ namespace TradingEmulator
 			{
 				return TradingOperationResult.CreateError(cancelOrderRequest.RequestId, DataChangeUtilities.낶());
 			}
-			orderHolder.낿(cancelOrderRequest);
+			orderHolder.EnqueueRequest(cancelOrderRequest);
 			return TradingOperationResult.CreateSuccess(cancelOrderRequest.RequestId);
 		}
 
@@ -571,7 +572,7 @@ namespace TradingEmulator
 			{
 				return TradingOperationResult.CreateError(positionInfo.RequestId, DataChangeUtilities.낶());
 			}
-			orderHolder.낿(positionInfo);
+			orderHolder.EnqueueRequest(positionInfo);
 			return TradingOperationResult.CreateSuccess(positionInfo.RequestId);
 		}
 
@@ -589,7 +590,7 @@ namespace TradingEmulator
 			{
 				return TradingOperationResult.CreateError(orderRequest.RequestId, DataChangeUtilities.낓());
 			}
-			var ret = orderHolder.낿(orderRequest);
+			var ret = orderHolder.EnqueueRequest(orderRequest);
 			return TradingOperationResult.CreateSuccess(orderRequest.RequestId, ret);
 		}
 
@@ -611,7 +612,7 @@ namespace TradingEmulator
 						base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(DataChangeUtilities.낶()));
 						break;
 					}
-					orderHolder.낿(requestOcoOrders);
+					orderHolder.EnqueueRequest(requestOcoOrders);
 					break;
 
 				default:
@@ -675,7 +676,7 @@ namespace TradingEmulator
 					{
 						case 낒.낒냤 changeAccountBalanceRequest:
 							{
-								accountInfoCalculator.낿(changeAccountBalanceRequest.Amount, changeAccountBalanceRequest.AssetId);
+								accountInfoCalculator.CalcBalanceDeposit(changeAccountBalanceRequest.Amount, changeAccountBalanceRequest.AssetId);
 
 								if (dataSource.AssetsDictionary.TryGetValue(changeAccountBalanceRequest.AssetId, out var asset) && dataSource.AccountDicitonary.TryGetValue(changeAccountBalanceRequest.AccountId, out var account))
 									base.PushMessage(MessageDealTicket.CreateInfoDealTicket(DataChangeUtilities.낻(),
@@ -684,7 +685,7 @@ namespace TradingEmulator
 							}
 						case 낒.낒냡 withdrawRequest:
 							{
-								accountInfoCalculator.낒(withdrawRequest.Amount, withdrawRequest.AssetId);
+								accountInfoCalculator.CalcBalanceWithdraw(withdrawRequest.Amount, withdrawRequest.AssetId);
 
 								if (dataSource.AssetsDictionary.TryGetValue(withdrawRequest.AssetId, out var asset) && dataSource.AccountDicitonary.TryGetValue(withdrawRequest.AccountId, out var account))
 									base.PushMessage(MessageDealTicket.CreateInfoDealTicket(DataChangeUtilities.냱(),
@@ -735,7 +736,7 @@ namespace TradingEmulator
 
 			double feeValue = 0;
 			if (feeCalculators.TryGetValue(parameters.Symbol.Id, out var calculator))
-				feeValue = calculator.낿(parameters.Quantity, PositionImpactType.CloseTill, parameters.ClosePrice);
+				feeValue = calculator.CalculateFee(parameters.Quantity, PositionImpactType.CloseTill, parameters.ClosePrice);
 
 			// The fee is added exactly as returned. For example, a gross of 50 with a fee of -2
 			// gives a net of 48.
@@ -763,7 +764,7 @@ namespace TradingEmulator
 
 		protected void CreateFeeCalculator(string symbolId, FeeCalculationSettings feeSettings)
 		{
-			feeCalculators[symbolId] = 낒.낒낙.낿(feeSettings);
+			feeCalculators[symbolId] = FeeCalculator.Create(feeSettings);
 		}
 		protected void PushNewDom(DomWrapper subject)
 		{
@@ -782,7 +783,7 @@ namespace TradingEmulator
 			}
 
 			if (orderHolders.TryGetValue(subject.SymbolId, out var order))
-				order.낿(subject);
+				order.Process(subject);
 		}
 
 		private TradingOperationResult ValidateOrder(OrderRequestParameters l)
@@ -831,13 +832,13 @@ namespace TradingEmulator
 			{
 				return TradingOperationResult.CreateError(l.RequestId, DataChangeUtilities.냳());
 			}
-			if (symbol.NettingType == NettingType.MultiPosition && string.IsNullOrEmpty(l.PositionId) && 낒.낒넌.낿(l))
+			if (symbol.NettingType == NettingType.MultiPosition && string.IsNullOrEmpty(l.PositionId) && OrderAdditionalSettings.GetFlag(l))
 			{
 				return TradingOperationResult.CreateError(l.RequestId, DataChangeUtilities.넋());
 			}
 			if (l.StopLossItems.Any() || l.TakeProfitItems.Any())
 			{
-				if (낒.낒넌.낿(l))
+				if (OrderAdditionalSettings.GetFlag(l))
 				{
 					return TradingOperationResult.CreateError(l.RequestId, DataChangeUtilities.냍());
 				}
@@ -877,7 +878,7 @@ namespace TradingEmulator
 				{
 					return TradingOperationResult.CreateError(l.RequestId, DataChangeUtilities.낳());
 				}
-				if (낒.낒넌.낿(l))
+				if (OrderAdditionalSettings.GetFlag(l))
 				{
 					return TradingOperationResult.CreateError(l.RequestId, DataChangeUtilities.냈());
 				}
@@ -951,7 +952,7 @@ namespace TradingEmulator
 			base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(DataChangeUtilities.낛(), DataChangeUtilities.냫() + accountId + DataChangeUtilities.넀()));
 
 			foreach (var orderHolder in orderHolders.Values)
-				orderHolder.낿(accountId);
+				orderHolder.CancelAccountOrders(accountId);
 
 			if (accountPositionHolders.TryGetValue(accountId, out var accountHolders))
 				foreach (var positionHolder in accountHolders)
@@ -974,7 +975,7 @@ namespace TradingEmulator
 				assetItem.Visible = true;
 				var selector = (SettingItemSelectorLocalized)assetItem;
 				selector.Items = cryptoAccount.Balances.Select(b => new SelectItem(b.Asset.Name, b.AssetId)).ToList();
-				selector.Value = selector.Items.FirstOrDefault(i => i.Value.CompareTo(((SelectItem)selector.Value).Value) == 0) ?? selector.Items.FirstOrDefault();
+				selector.Value = selector.Items.FirstOrDefault(i => Equals(i.Value, ((SelectItem)selector.Value).Value)) ?? selector.Items.FirstOrDefault();
 			}
 			else
 			{

@@ -197,12 +197,12 @@ public abstract class TradeServerEmulatorVendorSelfQuoteGenerator : TradeServerE
             return;
         }
 
-        if (!emulatorBasedCurrentPositions.TryGetValue(subject.SymbolId, out var currentPosition))
+        if (!symbolPositionHolders.TryGetValue(subject.SymbolId, out var currentPosition))
         {
             return;
         }
 
-        if (!currentAccounts.TryGetValue(subject.SymbolId, out var account))
+        if (!orderHolders.TryGetValue(subject.SymbolId, out var account))
         {
             return;
         }
@@ -210,7 +210,7 @@ public abstract class TradeServerEmulatorVendorSelfQuoteGenerator : TradeServerE
         // Books the clearing manager adds are processed after its messages are pushed, so clients
         // see clearing results before the resulting quotes.
         List<DomWrapper> domAppendix = new List<DomWrapper>();
-        foreach (Message message in clearingManager.ProcessClearing(subject, currentPosition.Values, account,
+        foreach (Message message in clearingManager.낿(subject, currentPosition.Values, account,
                      domAppendix))
         {
             PushMessage(message);

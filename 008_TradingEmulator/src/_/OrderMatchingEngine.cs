@@ -1,12 +1,14 @@
 #nullable enable
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
 using System;
 using System.Linq;
 using System.Collections.Generic;
 using System.Collections.Concurrent;
 using EmulatorBasedHelper;
 using TradingEmulator.AccountInfo;
+using TradingEmulator.EmulatorApi;
 
 namespace 낿;
 
@@ -17,7 +19,7 @@ internal sealed class OrderMatchingEngine
     public event Action<MessageOrderHistory>? NewOrderHistory;
     public event Action<Message>? NewMessage;
     private readonly MessageSymbol messageSymbol;
-    private readonly 넍 timeProvider;
+    private readonly TradingEmulator.Common.ICurrentTimeProvider timeProvider;
     private readonly List<MessageOpenOrder> openOrders = new();
     private readonly ConcurrentQueue<RequestParameters> pendingRequests = new();
     private readonly ConcurrentDictionary<long, string> requestOrderIds = new();
@@ -30,7 +32,7 @@ internal sealed class OrderMatchingEngine
         냅 emulatorBridge,
         IDictionary<string, AccountInfoCalculatorBase> infoCalculators,
         MessageSymbol messageSymbol,
-        넍 timeProvider)
+        TradingEmulator.Common.ICurrentTimeProvider timeProvider)
     {
         this.emulatorBridge = emulatorBridge;
         this.infoCalculators = infoCalculators;
@@ -183,7 +185,7 @@ internal sealed class OrderMatchingEngine
                             // netting type marks it as closing.
                             if (r.Symbol.NettingType != NettingType.Hedging)
                             {
-                                낒.낒넌.낿(messageOpenOrder, true);
+                                OrderAdditionalSettings.SetFlag(messageOpenOrder, true);
                             }
                         }
                     }
@@ -256,7 +258,7 @@ internal sealed class OrderMatchingEngine
                     messageOpenOrder.PositionId = r.PositionId;
                     if (!string.IsNullOrEmpty(messageOpenOrder.PositionId))
                     {
-                        낒.낒넌.낿(messageOpenOrder, true);
+                        OrderAdditionalSettings.SetFlag(messageOpenOrder, true);
                     }
 
                     // The old order's reservation is released before the new one is reserved, and
@@ -329,7 +331,7 @@ internal sealed class OrderMatchingEngine
                         Status = OrderStatus.Open,
                     };
 
-                    낒.낒넌.낿(message, true);
+                    OrderAdditionalSettings.SetFlag(message, true);
 
                     // The account check comes after the close order is built. A missing account
                     // refuses the close and nothing is added.
@@ -449,7 +451,7 @@ internal sealed class OrderMatchingEngine
 
         // For a closing order the fill is capped at the position size. With no position left, a
         // fill-or-kill order or one tied to a position is cancelled instead of filled.
-        if (낒.낒넌.낿(messageOpenOrder))
+        if (OrderAdditionalSettings.GetFlag(messageOpenOrder))
         {
             decimal positionQuantity = (decimal)netPositionCalculator.낿(messageOpenOrder);
             if (positionQuantity <= 0)
@@ -566,7 +568,7 @@ internal sealed class OrderMatchingEngine
             this.UpdateFilledOrder(messageOpenOrder, quantityLeft == 0, infoCalculator);
             this.PlaceStopLossTakeProfit(messageOpenOrder, trade, netPositionCalculator);
 
-            netPositionCalculator.낿(trade, messageOpenOrder.PositionId, 낒.낒넌.낿(messageOpenOrder));
+            netPositionCalculator.낿(trade, messageOpenOrder.PositionId, OrderAdditionalSettings.GetFlag(messageOpenOrder));
 
             this.NewTrade?.Invoke(trade);
 
@@ -805,7 +807,7 @@ internal sealed class OrderMatchingEngine
                     orderSlSide.OrderTypeId = a.aa.납();
                 }
 
-                낒.낒넌.낿(orderSlSide, true);
+                OrderAdditionalSettings.SetFlag(orderSlSide, true);
 
                 this.openOrders.Add(orderSlSide);
                 this.NewMessage?.Invoke(orderSlSide);
@@ -839,7 +841,7 @@ internal sealed class OrderMatchingEngine
                     TotalQuantity = quantity
                 };
 
-                낒.낒넌.낿(orderOcoSide, true);
+                OrderAdditionalSettings.SetFlag(orderOcoSide, true);
 
                 this.openOrders.Add(orderOcoSide);
                 this.NewMessage?.Invoke(orderOcoSide);
@@ -934,7 +936,7 @@ internal sealed class OrderMatchingEngine
             order.TakeProfitItems.Add(takeProfit.Clone() as SlTpHolder);
         }
 
-        낒.낒넌.낿(order, requestParameters.AdditionalParameters);
+        OrderAdditionalSettings.SetFlag(order, requestParameters.AdditionalParameters);
 
         return order;
     }

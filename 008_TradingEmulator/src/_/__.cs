@@ -3,11 +3,12 @@ namespace 낒;
 using EmulatorBasedHelper;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingEmulator.EmulatorApi;
 
 /// <inheritdoc />
 internal sealed class 낒냣 : 낒낒
 {
-    private readonly 낒낭 state;
+    private readonly TradingEmulator.HedgeLeg state;
     private readonly string positionId;
 
     /// <inheritdoc />
@@ -28,11 +29,11 @@ internal sealed class 낒냣 : 낒낒
     /// <param name="symbol">Symbol.</param>
     /// <param name="logger">Logger.</param>
     /// <param name="id">Id.</param>
-    public 낒냣(MessageSymbol symbol, 낒냬 logger, string id)
+    public 낒냣(MessageSymbol symbol, IFeeCalculator logger, string id)
         : base(symbol, logger, id)
     {
         this.positionId = Guid.NewGuid().ToString();
-        this.state = new 낒낭
+        this.state = new TradingEmulator.HedgeLeg
         {
             OpenTrades = [],
         };
@@ -58,7 +59,7 @@ internal sealed class 낒냣 : 낒낒
             trade.PositionImpactType = PositionImpactType.OpenPosition;
             side = trade.Side;
             // Opening fills have no gross result, so net equals the fee alone.
-            var fee = this.냼냅?.낿(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0;
+            var fee = this.냼냅?.CalculateFee(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0;
             trade.Fee = new PnLItem
             {
                 Value = fee,
@@ -130,7 +131,7 @@ internal sealed class 낒냣 : 낒낒
                     Side = trade.Side == Side.Buy ? Side.Sell : Side.Buy,
                 },
                 this.냼넍);
-            var fee = this.냼냅?.낿((double)closeQuantity, trade.PositionImpactType, trade.Price) ?? 0;
+            var fee = this.냼냅?.CalculateFee((double)closeQuantity, trade.PositionImpactType, trade.Price) ?? 0;
 
             var assetId = this.냼넍.QuotingCurrencyAssetID;
             trade.GrossPnl = new PnLItem

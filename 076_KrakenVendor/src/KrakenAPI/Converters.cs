@@ -192,7 +192,7 @@ namespace KrakenAPI
             // ticker.
             foreach (JProperty property in serializer.Deserialize<JContainer>(reader))
             {
-                KrakenTicker ticker = new KrakenTicker
+                TickerInfo ticker = new TickerInfo
                 {
                     AssetPair = property.Name,
                     AskPrice = property.First[SignalCoreKrakenApi.TickerAskKey][0].Value<decimal>(),

@@ -71,7 +71,7 @@ namespace KrakenAPI
     }
     
     [JsonConverter(typeof(KrakenTradeResponseConverter))]
-    internal sealed class KrakenTradeResponse : KrakenResponse<KrakenTrade[]>
+    internal sealed class KrakenTradeResponse : PairResult<KrakenTrade[]>
     {
         
     }

@@ -29,14 +29,14 @@ namespace KrakenVendor
         static KrakenVendor()
         {
             // Runs once before first use. A validation failure stops the type from loading at all.
-            AssemblySignatureValidator.Validate(typeof(Core).Assembly.Location);
-            AssemblySignatureValidator.Validate(typeof(KrakenVendor).Assembly.Location);
-            AssemblyCompatibilityValidator.Validate(typeof(Core).Assembly, typeof(KrakenVendor).Assembly);
+            SignatureGuard.EnsureSigned(typeof(Core).Assembly.Location);
+            SignatureGuard.EnsureSigned(typeof(KrakenVendor).Assembly.Location);
+            AssemblyIdentityGuard.EnsureSameIdentity(typeof(Core).Assembly, typeof(KrakenVendor).Assembly);
         }
 
         public KrakenVendor()
         {
-            pingMeter = new PingMeter(VendorName, 100);
+            pingMeter = new PingMeter(VendorName, KrakenApiClient.BaseUrl);
             aggressorFlagCalculator = new AggressorFlagCalculator();
             subscriptions = new Dictionary<string, SymbolSubscription>();
         }
@@ -218,22 +218,22 @@ namespace KrakenVendor
 		{
 			switch (parameters.SubscribeType)
 			{
-				case SubscribeQuoteType.BidAsk:
+				case SubscribeQuoteType.Quote:
 					{
-						subscriptions[parameters.SymbolId].SubscribeQuote();
+						subscriptions[parameters.SymbolId].AddQuote();
 						break;
 					}
 				case SubscribeQuoteType.Last:
 					{
-						subscriptions[parameters.SymbolId].SubscribeLast();
+						subscriptions[parameters.SymbolId].AddLast();
 						break;
 					}
-				case SubscribeQuoteType.DayBar:
+				case SubscribeQuoteType.Level2:
 					{
 						// A day bar needs live quotes, so a quote subscriber is added too.
 						// Unsubscribe removes both so the counts stay balanced.
-						subscriptions[parameters.SymbolId].SubscribeDayBar();
-						subscriptions[parameters.SymbolId].SubscribeQuote();
+						subscriptions[parameters.SymbolId].AddLevel2();
+						subscriptions[parameters.SymbolId].AddQuote();
 						// Seeds the day bar from trade history before live updates arrive.
 						dayBarCreator.CreateDbFromHistory(parameters.SymbolId, HistoryType.Last);
 						break;
@@ -248,20 +248,20 @@ namespace KrakenVendor
 			switch (parameters.SubscribeType)
 			{
 
-				case SubscribeQuoteType.BidAsk:
+				case SubscribeQuoteType.Quote:
 					{
-						subscriptions[parameters.SymbolId].UnsubscribeQuote();
+						subscriptions[parameters.SymbolId].RemoveQuote();
 						break;
 					}
 				case SubscribeQuoteType.Last:
 					{
-						subscriptions[parameters.SymbolId].UnsubscribeLast();
+						subscriptions[parameters.SymbolId].RemoveLast();
 						break;
 					}
-				case SubscribeQuoteType.DayBar:
+				case SubscribeQuoteType.Level2:
 					{
-						subscriptions[parameters.SymbolId].UnsubscribeDayBar();
-						subscriptions[parameters.SymbolId].UnsubscribeQuote();
+						subscriptions[parameters.SymbolId].RemoveLevel2();
+						subscriptions[parameters.SymbolId].RemoveQuote();
 						break;
 					}
 
@@ -681,7 +681,7 @@ namespace KrakenVendor
 									if (item.LastQuoteTimestamp != decimal.Zero)
 									{
 										var candles = r1.Data.Where(val =>
-											val.Timestamp < now && val.Timestamp > item.LastQuoteTimestamp);
+											val.Timestamp < now && val.Timestamp >= item.LastQuoteTimestamp);
 										updates.AddRange(candles);
 									}
 									else
@@ -714,7 +714,7 @@ namespace KrakenVendor
 									if (item.LastTradeTimestamp != decimal.Zero)
 									{
 										IEnumerable<KrakenTrade> trades = r1.Data.Where(val =>
-											val.Timestamp < now && val.Timestamp > item.LastTradeTimestamp);
+											val.Timestamp < now && val.Timestamp >= item.LastTradeTimestamp);
 										updates.AddRange(trades);
 									}
 									else
@@ -839,7 +839,7 @@ namespace KrakenVendor
 		/// present. A missing result with no errors reports "Empty result". Callers must check the
 		/// error before using the value.
 		/// </summary>
-		private static T GetResult<T>(KrakenResponse<T> response, out string error)
+		private static T GetResult<T>(ApiResponse<T> response, out string error)
 		{
 			error = null;
 			if (response.Errors != null && response.Errors.Length != 0)

@@ -144,7 +144,7 @@ internal sealed class CryptoAccountInfoCalculator : AccountInfoCalculatorBase
 		return messageCryptoAssetBalances.AvailableBalance >= num;
 	}
 
-	internal override void 낿(double amount, string assetId)
+	internal override void CalcBalanceDeposit(double amount, string assetId)
 	{
 		// Checks run before any balance changes, so a failed deposit leaves the balance as it was.
 		if (string.IsNullOrEmpty(assetId))
@@ -165,7 +165,7 @@ internal sealed class CryptoAccountInfoCalculator : AccountInfoCalculatorBase
 		PushMessage(Clone(messageCryptoAssetBalances));
 	}
 
-	internal override void 낒(double amount, string assetId)
+	internal override void CalcBalanceWithdraw(double amount, string assetId)
 	{
 		if (string.IsNullOrEmpty(assetId))
 		{

@@ -19,7 +19,7 @@ namespace TradingEmulator.Clearing
 
         #endregion
 
-        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.낞 requestProcessor, ICollection<DomWrapper> additionalQuotes)
+        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes)
         {
             return Array.Empty<Message>();
         }

@@ -27,7 +27,7 @@ namespace TradingEmulator.Clearing
 
         #region Abstract methods
 
-        internal abstract IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.낞 requestProcessor, ICollection<DomWrapper> additionalQuotes);
+        internal abstract IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes);
 
         #endregion
 

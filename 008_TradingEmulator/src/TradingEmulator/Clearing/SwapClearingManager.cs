@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using EmulatorBasedHelper;
 using 낒;
 using 낿;
+using TradingEmulator.EmulatorApi;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
@@ -15,7 +16,7 @@ namespace TradingEmulator.Clearing
     {
         #region Private fields
 
-        private readonly 낒낙 swapCalculator;
+        private readonly FeeCalculator swapCalculator;
         
         #endregion
 
@@ -23,12 +24,12 @@ namespace TradingEmulator.Clearing
 
         public SwapClearingManager(MessageSessionsContainer sessionsContainer, FeeCalculationSettings feeCalculationSettings) : base(sessionsContainer)
         {
-            swapCalculator = 낒낙.낿(feeCalculationSettings);
+            swapCalculator = FeeCalculator.Create(feeCalculationSettings);
         }
 
         #endregion
 
-        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.낞 requestProcessor, ICollection<DomWrapper> additionalQuotes)
+        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes)
         {
             var isClearingNow = IsActivateClearing(dom);
 
@@ -43,7 +44,7 @@ namespace TradingEmulator.Clearing
                         {
                             // The factor 1 charges a single period, even when the clearing was
                             // detected only after a gap in quotes.
-                            var swapItem = swapCalculator.낿(
+                            var swapItem = swapCalculator.CalculateFee(
                                 item.Quantity,
                                 PositionImpactType.Swap,
                                 1d);

@@ -33,7 +33,7 @@ namespace TradingEmulator.Clearing
 
         #endregion
 
-        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.낞 requestProcessor, ICollection<DomWrapper> additionalQuotes)
+        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes)
         {
             var isClearingNow = IsActivateClearing(dom);
 
@@ -49,7 +49,7 @@ namespace TradingEmulator.Clearing
                         {
                             // Each position gets an IOC order of the opposite side for its full
                             // quantity, bound to its position id.
-                            requestProcessor.낿(new PlaceOrderRequestParameters
+                            requestProcessor.EnqueueRequest(new PlaceOrderRequestParameters
                             {
                                 SymbolId = innerItem.SymbolId,
                                 AccountId = innerItem.AccountId,

@@ -16,14 +16,14 @@ namespace TradingEmulator.Common
         double CalculateImpact(double value, PositionImpactType impactType, double amount);
     }
 }
-namespace TradingEmulator.Core
+namespace TradingEmulator.Common
 {
     interface IRateEntryLookup
     {
         /// <summary>
         /// Returns false when no entry exists for the pair; entry is then not meaningful.
         /// </summary>
-        bool TryGetEntry(string first, string second, out TradingEmulator.Common.RateEntry entry);
+        bool TryGetEntry(string first, string second, out TradingEmulator.EmulatorApi.CrossRates entry);
     }
     interface ICurrentTimeProvider
     {

@@ -1,6 +1,7 @@
 using EmulatorBasedHelper;
 using System;
 using TradingPlatform.BusinessLayer;
+using TradingEmulator.Common;
 
 namespace TradingEmulator.EmulatorApi
 {

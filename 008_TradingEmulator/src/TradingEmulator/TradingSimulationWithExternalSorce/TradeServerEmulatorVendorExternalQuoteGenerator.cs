@@ -61,8 +61,8 @@ namespace TradingEmulator.TradingSimulationWithExternalSorce
 		{
 			// A backlog above 10000 quotes means processing falls behind the incoming feed, and
 			// this is logged on each ping.
-			if (_quoteProcessor.QueueDepth > 10000)
-				Core.Instance.Loggers.Log($"{VendorName}: slow processing {_quoteProcessor.QueueDepth}");
+			if (_quoteProcessor.Count > 10000)
+				Core.Instance.Loggers.Log($"{VendorName}: slow processing {_quoteProcessor.Count}");
 
 			return base.Ping();
 		}
@@ -83,7 +83,7 @@ namespace TradingEmulator.TradingSimulationWithExternalSorce
 				{
 					if (_quoteGeneratorDictionary.TryGetValue(parameters.SymbolId, out QuoteGeneratorFromExternalSource quoteGenerator))
 					{
-						this.PushMessage(quoteGenerator.GetDepthOfMarket());
+						this.PushMessage(quoteGenerator.GetWrappedDom());
 					}
 				}
 			}

@@ -79,7 +79,7 @@ namespace TradingEmulator.TradingSimulationWithExternalSorce
 
 		public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters) => _tradeServerVendor.LoadHistory(requestParameters);
 
-		protected override QuoteGeneratorFromExternalSource CreateQuoteGenerator(MessageSymbol cachedInst) => new ExternalSourceQuoteGenerator(_tradeServerVendor, cachedInst, PushNewMessageQuote, PushNewDom);
+		protected override QuoteGeneratorFromExternalSource CreateQuoteGenerator(MessageSymbol cachedInst) => new QuoteGeneratorViaVendor(_tradeServerVendor, cachedInst, PushNewMessageQuote, PushNewDom);
 
 		private void OnMessageReceived(object sender, VendorEventArgs e)
 		{

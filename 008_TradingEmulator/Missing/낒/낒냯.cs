@@ -1,0 +1,10 @@
+// A deposit or withdrawal queued from the account operations form and applied on the next book (not in the repository;
+// written from TradeServerEmulatorVendorBase.Deposit/Withdraw/ProcessBalanceRequests).
+namespace 낒;
+
+internal abstract class 낒냯
+{
+    public string AccountId { get; set; }
+    public double Amount { get; set; }
+    public string AssetId { get; set; }
+}

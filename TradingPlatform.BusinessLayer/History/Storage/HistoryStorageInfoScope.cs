@@ -1,0 +1,11 @@
+namespace TradingPlatform.BusinessLayer.History.Storage;
+
+/// <summary>Which parts of a history storage's info to read.</summary>
+[Flags]
+public enum HistoryStorageInfoScope
+{
+    None = 0,
+    StoredIntervals = 1,
+    ItemsCount = 2,
+    All = StoredIntervals | ItemsCount
+}

@@ -1,0 +1,16 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>What a trade did to the position: opened (added to) it or closed (reduced) it.</summary>
+public enum PositionImpactType
+{
+    Open,
+    Close,
+    Regular,
+    CloseByNew,
+    /// <summary>A swap charged on a position held over a clearing.</summary>
+    Swap,
+    OpenPosition = Open,
+    ClosePosition = Close,
+    /// <summary>The close of a whole position at a given price (what closing it now would cost).</summary>
+    CloseTill = Close,
+}
