@@ -88,6 +88,7 @@ public partial class Symbol
         this.HistoryType = message.HistoryType;
         this.TickSize = message.TickSize;
         this.VariableTickList = message.VariableTickList;
+        this.HistoryMetadata = message.HistoryMetadata;
         if (message.ProductAssetId != null)
             this.Product = this.Connection?.BusinessObjects.GetOrCreateAsset(message.ProductAssetId) ?? new Asset(message.ProductAssetId);
         if (message.QuotingCurrencyAssetID != null)

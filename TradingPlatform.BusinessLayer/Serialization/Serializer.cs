@@ -38,6 +38,26 @@ public static class Serializer
         return result;
     }
 
+    /// <summary>
+    /// Restores the objects of a file with the given factory; the version the file was saved by (its root's "version"
+    /// attribute) is read into <paramref name="version"/>, which keeps its value where the file names none.
+    /// </summary>
+    public static List<IXElementSerialization> DeserializeXML(string path, ref double version, Func<XElement, IXElementSerialization> factory)
+    {
+        if (File.Exists(path) && double.TryParse(XDocument.Load(path).Root?.Attribute("version")?.Value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out var saved))
+            version = saved;
+        return DeserializeXML(path, new DeserializationInfo(factory));
+    }
+
+    /// <summary>Restores the objects of a file with the given factory and gives the program version the file was saved by (null where it names none).</summary>
+    public static List<IXElementSerialization> DeserializeXML(string path, out Version version, Func<XElement, IXElementSerialization> factory)
+    {
+        version = null;
+        if (File.Exists(path) && Version.TryParse(XDocument.Load(path).Root?.Attribute("version")?.Value, out var saved))
+            version = saved;
+        return DeserializeXML(path, new DeserializationInfo(factory) { Version = version });
+    }
+
     /// <summary>Creates the object an element stands for (through the info's factory) and restores it.</summary>
     public static IXElementSerialization DeserializeNode(XElement node, DeserializationInfo deserializationInfo)
     {

@@ -15,7 +15,7 @@ internal class WooXOrderBookManager
 {
     private readonly WooXSymbol symbol;
 
-    private readonly WooXApi api;
+    private readonly ISymbolSubscriptionOwner api;
 
     private bool isSnapshotApplied;
 
@@ -39,7 +39,7 @@ internal class WooXOrderBookManager
 
     internal event Action<string> ErrorOccurred;
 
-    public WooXOrderBookManager(WooXSymbol symbol, WooXApi api)
+    public WooXOrderBookManager(WooXSymbol symbol, ISymbolSubscriptionOwner api)
     {
         syncRoot = new object();
         this.symbol = symbol;
@@ -116,7 +116,7 @@ internal class WooXOrderBookManager
                 // whichever comes first.
                 var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(10));
                 using var linkedCancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token, welvanix.Token);
-                var snapshot = api.GetOrderBookSnapshot(symbol, linkedCancellationTokenSource.Token, out var error);
+                var snapshot = api.RequestOrderBook(symbol, linkedCancellationTokenSource.Token, out var error);
                 if (!string.IsNullOrEmpty(error))
                 {
                     ErrorOccurred?.Invoke(error);

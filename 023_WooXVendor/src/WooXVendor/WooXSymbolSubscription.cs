@@ -9,7 +9,7 @@ namespace WooXVendor;
 /// Holds per-symbol subscription keys and the latest market data, so callers can tell whether a new
 /// message differs from the last one.
 /// </summary>
-internal class WooXSymbolSubscription : IDisposable
+internal partial class WooXSymbolSubscription : IDisposable
 {
     /// <summary>
     /// Inner and main subscriptions are tracked apart, so one kind can be dropped while the other
@@ -27,7 +27,7 @@ internal class WooXSymbolSubscription : IDisposable
 
     private WooXTicker lastTicker;
 
-    private WooXMarkPrice lastMark;
+    private WooXPriceUpdate lastMark;
 
     private WooXOpenInterest lastOpenInterest;
 
@@ -75,7 +75,7 @@ internal class WooXSymbolSubscription : IDisposable
         }
     }
 
-    internal WooXMarkPrice LastMark
+    internal WooXPriceUpdate LastMark
     {
         get
         {
@@ -111,7 +111,7 @@ internal class WooXSymbolSubscription : IDisposable
         }
     }
 
-    public WooXSymbolSubscription(WooXSymbol symbol, WooXApi api)
+    public WooXSymbolSubscription(WooXSymbol symbol, ISymbolSubscriptionOwner api)
     {
         this.symbol = symbol;
         OrderBookManager = new WooXOrderBookManager(symbol, api);
@@ -201,7 +201,7 @@ internal class WooXSymbolSubscription : IDisposable
         return changed;
     }
 
-    internal bool Update(WooXMarkPrice mark)
+    internal bool Update(WooXPriceUpdate mark)
     {
         bool changed = LastMark == null || !(LastMark.Price == mark.Price);
         if (changed)

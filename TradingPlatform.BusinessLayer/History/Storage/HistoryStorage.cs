@@ -53,6 +53,9 @@ public sealed class HistoryStorage : IDisposable
             this.localStorage.Save(historyInterval);
     }
 
+    /// <summary>Saves the interval; the flag asks to save it at once, and every save here is written at once.</summary>
+    public void Save(HistoryInterval historyInterval, bool saveImmediately) => this.Save(historyInterval);
+
     public void Dispose()
     {
         lock (this.sync)

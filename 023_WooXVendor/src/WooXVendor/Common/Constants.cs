@@ -3,7 +3,7 @@ namespace WooXVendor.Common
     /// <summary>
     /// Fixed names, setting keys and endpoint addresses for the exchange connection.
     /// </summary>
-    internal class Constants
+    internal partial class Constants
     {
         #region Constants
 

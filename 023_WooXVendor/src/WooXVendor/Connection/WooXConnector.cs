@@ -16,22 +16,23 @@ using WooXVendor.API.RequestBuilders;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using WooXVendor.Common.ConnectorManager;
-using WooXVendor.Resources;
+using WooXVendor.Core;
+using WooXVendor.Models;
 
 namespace WooXVendor.Connection
 {
-	internal class WooXConnector : IWooXMarketTopicTypeParser, Market.ISymbolSubscriptionOwner
+	internal class WooXConnector : IWooXMarketTopicTypeParser, ISymbolSubscriptionOwner
 	{
-		public WooXConnector(Market.WooXConnectionSettings settings)
+		public WooXConnector(ConnectionConfiguration settings)
 		{
-			this.waiters = Market.WooXRequestWaiters.Instance;
+			this.waiters = global::WooXConnector.WooXRateLimits.Instance;
 			this.settings = settings;
 			this.httpClient = new HttpClient();
-			this.subscriptionsByTopic = new ConcurrentDictionary<string, Market.SymbolSubscription>();
-			this.subscriptionsBySymbol = new ConcurrentDictionary<WooXSymbol, Market.SymbolSubscription>();
+			this.subscriptionsByTopic = new ConcurrentDictionary<string, WooXSymbolSubscription>();
+			this.subscriptionsBySymbol = new ConcurrentDictionary<WooXSymbol, WooXSymbolSubscription>();
 			// The listener id is the application id with a fixed suffix, so connectors with
 			// different application ids get separate listeners.
-			this.streamListener = new Market.WooXStreamListener(this.settings.ApplicationId + StringTable.ListenerIdSuffix(), this.settings.MarketWs);
+			this.streamListener = new WooXStreamListener(this.settings.ApplicationId + StringTable.ListenerIdSuffix(), this.settings.MarketWs);
 			// Registers one listener for the market websocket; every connection pings every 10
 			// seconds and is always allowed to reconnect.
 			this.streamConnectionManager = StreamConnectionManagerFactory.RegisterListener(this.streamListener, new StreamConnectionManagerConfig
@@ -54,17 +55,17 @@ namespace WooXVendor.Connection
 			};
 		}
 
-		internal event Market.TradeHandler TradeReceived;
+		internal event TradeHandler TradeReceived;
 
-		internal event Market.MarkPriceHandler MarkPriceReceived;
+		internal event MarkPriceHandler MarkPriceReceived;
 
-		internal event Market.QuoteHandler QuoteReceived;
+		internal event QuoteHandler QuoteReceived;
 
-		internal event Market.TickerHandler TickerReceived;
+		internal event TickerHandler TickerReceived;
 
-		internal event Market.OrderBookHandler OrderBookUpdated;
+		internal event WooXOrderBookEventHandler OrderBookUpdated;
 
-		internal event Market.OrderBookHandler OrderBookResynced;
+		internal event WooXOrderBookEventHandler OrderBookResynced;
 
 		internal virtual bool IsConnected
 		{
@@ -105,7 +106,7 @@ namespace WooXVendor.Connection
 		internal virtual bool Connect(CancellationToken cancellationToken, out string error)
 		{
 			error = null;
-			this.streamListener.AddMessageHandler(new Action<StreamMetadata, object>(this.OnStreamMessage));
+			this.streamListener.OnMessageReceived += this.OnStreamMessage;
 			this.streamConnectionManager.Error += new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionError);
 			this.streamConnectionManager.Log += new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionLog);
 			this.streamConnectionManager.StreamConnectionDisconnected += new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionDisconnected);
@@ -118,15 +119,15 @@ namespace WooXVendor.Connection
 			// Cleared first so that IsConnected reads false while the subscriptions are being torn
 			// down.
 			this.IsConnected = false;
-			ConcurrentDictionary<string, Market.SymbolSubscription> concurrentDictionary = this.subscriptionsByTopic;
+			ConcurrentDictionary<string, WooXSymbolSubscription> concurrentDictionary = this.subscriptionsByTopic;
 			if (concurrentDictionary != null)
 			{
 				concurrentDictionary.Clear();
 			}
-			ConcurrentDictionary<WooXSymbol, Market.SymbolSubscription> concurrentDictionary2 = this.subscriptionsBySymbol;
+			ConcurrentDictionary<WooXSymbol, WooXSymbolSubscription> concurrentDictionary2 = this.subscriptionsBySymbol;
 			if (concurrentDictionary2 != null)
 			{
-				foreach (Market.SymbolSubscription subscription in concurrentDictionary2.Values)
+				foreach (WooXSymbolSubscription subscription in concurrentDictionary2.Values)
 				{
 					// Each symbol's subscription is disposed before the table is cleared, so
 					// Disconnect releases all per-symbol state.
@@ -141,10 +142,10 @@ namespace WooXVendor.Connection
 				streamConnectionManager.Log -= new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionLog);
 				streamConnectionManager.StreamConnectionDisconnected -= new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionDisconnected);
 			}
-			Market.WooXStreamListener listener = this.streamListener;
+			WooXStreamListener listener = this.streamListener;
 			if (listener != null)
 			{
-				listener.RemoveMessageHandler(new Action<StreamMetadata, object>(this.OnStreamMessage));
+				listener.OnMessageReceived -= this.OnStreamMessage;
 				// The listener is unregistered from the factory, so the stream connection manager
 				// built in the constructor is tied to this listener and is not reused.
 				StreamConnectionManagerFactory.UnregisterListener(this.streamListener);
@@ -177,18 +178,18 @@ namespace WooXVendor.Connection
 			return response.Result ?? new WooXAsset[0];
 		}
 
-		internal Market.WooXCandle[] GetHistoryCandles(WooXSymbol symbol, WooXCandlePeriod period, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
+		internal WooXHistoricalKline[] GetHistoryCandles(WooXSymbol symbol, WooXCandlePeriod period, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
 		{
 			// Page size sent with each request; LoadPages stops once a page comes back with fewer
 			// rows than the page size reported by the server.
 			int num = 5000;
 			string pageError = null;
-			Market.WooXCandle[] array = this.LoadPages<Market.WooXCandle>(delegate(int page)
+			WooXHistoricalKline[] array = this.LoadPages<WooXHistoricalKline>(delegate(int page)
 			{
 				using (WooXPublicRequestBuilder requestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.TypeParam(), period.GetEnumMember()).AddParameter(StringTable.StartTimeParam(), from.ToUnixMilliseconds()).AddParameter(StringTable.EndTimeParam(), to.ToUnixMilliseconds()).AddParameter(StringTable.PageParam(), (long)page).AddParameter(StringTable.SizeParam(), (long)num))
 				{
 					string text = requestBuilder.BuildUrl(this.settings.HistoricalKlineRestAPI, StringTable.KlineHistoryPath());
-					WooXRestResponse<Market.WooXPagedResponse<Market.WooXCandle[]>> response = this.GetRestResponse<Market.WooXPagedResponse<Market.WooXCandle[]>>(text, this.waiters.GetHistoryCandlesWaiter, cancellationToken);
+					WooXRestResponse<WooXPagedResponse<WooXHistoricalKline[]>> response = this.GetRestResponse<WooXPagedResponse<WooXHistoricalKline[]>>(text, this.waiters.GetHistoryCandlesWaiter, cancellationToken);
 					// Holds the error of the last page fetched only; an error on an earlier page
 					// is overwritten by a later one.
 					pageError = response.FormattedError;
@@ -222,7 +223,7 @@ namespace WooXVendor.Connection
 				using (WooXPublicRequestBuilder requestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.StartTimeParam(), from.ToUnixMilliseconds()).AddParameter(StringTable.PageParam(), (long)page).AddParameter(StringTable.SizeParam(), (long)num))
 				{
 					string text = requestBuilder.BuildUrl(this.settings.HistoricalKlineRestAPI, StringTable.TradeHistoryPath());
-					WooXRestResponse<Market.WooXPagedResponse<WooXHistoryTrade[]>> response = this.GetRestResponse<Market.WooXPagedResponse<WooXHistoryTrade[]>>(text, this.waiters.GetHistoryTickWaiter, cancellationToken);
+					WooXRestResponse<WooXPagedResponse<WooXHistoryTrade[]>> response = this.GetRestResponse<WooXPagedResponse<WooXHistoryTrade[]>>(text, this.waiters.GetHistoryTickWaiter, cancellationToken);
 					pageError = response.FormattedError;
 					return response.Result;
 				}
@@ -231,21 +232,21 @@ namespace WooXVendor.Connection
 			return array;
 		}
 
-		internal Market.WooXFuturesInfo[] GetFuturesInfo(CancellationToken cancellationToken, out string error)
+		internal WooXFuturesInfo[] GetFuturesInfo(CancellationToken cancellationToken, out string error)
 		{
-			WooXRestResponse<Market.WooXFuturesInfo[]> response;
+			WooXRestResponse<WooXFuturesInfo[]> response;
 			using (WooXPublicRequestBuilder wooXPublicRequestBuilder = new WooXPublicRequestBuilder())
 			{
 				string text = wooXPublicRequestBuilder.BuildUrl(this.settings.RestAPI, StringTable.FuturesPath());
-				response = this.GetRestResponse<Market.WooXFuturesInfo[]>(text, this.waiters.GetFuturesInfoWaiter, cancellationToken);
+				response = this.GetRestResponse<WooXFuturesInfo[]>(text, this.waiters.GetFuturesInfoWaiter, cancellationToken);
 			}
 			error = response.FormattedError;
-			return response.Result ?? new Market.WooXFuturesInfo[0];
+			return response.Result ?? new WooXFuturesInfo[0];
 		}
 
-		internal bool TryGetLastQuote(WooXSymbol symbol, out Market.WooXQuote quote)
+		internal bool TryGetLastQuote(WooXSymbol symbol, out WooXQuote quote)
 		{
-			Market.SymbolSubscription subscription;
+			WooXSymbolSubscription subscription;
 			if (this.subscriptionsBySymbol.TryGetValue(symbol, out subscription))
 			{
 				quote = subscription.LastQuote;
@@ -312,14 +313,14 @@ namespace WooXVendor.Connection
 			bool isNewStream;
 			if (subscribe)
 			{
-				Market.SymbolSubscription subscription;
+				WooXSymbolSubscription subscription;
 				if (!this.subscriptionsBySymbol.TryGetValue(symbol, out subscription))
 				{
 					// The first subscribe for a symbol creates its shared state and forwards its
 					// order book events to this connector's listeners.
-					this.subscriptionsBySymbol[symbol] = subscription = new Market.SymbolSubscription(symbol, this);
-					subscription.OrderBookManager.OrderBookUpdated += this.OrderBookUpdated;
-					subscription.OrderBookManager.OrderBookResynced += this.OrderBookResynced;
+					this.subscriptionsBySymbol[symbol] = subscription = new WooXSymbolSubscription(symbol, this);
+					subscription.OrderBookManager.DepthUpdated += this.OrderBookUpdated;
+					subscription.OrderBookManager.SnapshotReceived += this.OrderBookResynced;
 				}
 				// Computed before Subscribe so it is true only for the first main topic on this
 				// symbol; that first topic pulls in the ticker and, for perpetuals, the open
@@ -336,13 +337,13 @@ namespace WooXVendor.Connection
 			}
 			else
 			{
-				Market.SymbolSubscription subscription;
+				WooXSymbolSubscription subscription;
 				if (!this.subscriptionsBySymbol.TryGetValue(symbol, out subscription))
 				{
 					return;
 				}
 				subscription.Unsubscribe(streamName, inner);
-				Market.SymbolSubscription removed;
+				WooXSymbolSubscription removed;
 				this.subscriptionsByTopic.TryRemove(streamName, out removed);
 				// Read after Unsubscribe, so this is true once the last main topic is gone, which
 				// then releases the inner ticker, open interest and funding rate streams.
@@ -357,8 +358,8 @@ namespace WooXVendor.Connection
 				if (!subscription.HasMainSubscription && !subscription.HasInnerSubscription)
 				{
 					this.subscriptionsBySymbol.TryRemove(symbol, out removed);
-					subscription.OrderBookManager.OrderBookUpdated -= this.OrderBookUpdated;
-					subscription.OrderBookManager.OrderBookResynced -= this.OrderBookResynced;
+					subscription.OrderBookManager.DepthUpdated -= this.OrderBookUpdated;
+					subscription.OrderBookManager.SnapshotReceived -= this.OrderBookResynced;
 					subscription.Dispose();
 				}
 			}
@@ -386,7 +387,7 @@ namespace WooXVendor.Connection
 				// Inner calls pass inner = true, so isNewStream is false in them and this
 				// recursion stops after one level.
 				this.UpdateSubscription(symbol, StringTable.TickerTopic(), subscribe, true);
-				if (symbol.SymbolType == Market.WooXSymbolType.Perpetual)
+				if (symbol.SymbolType == WooXSymbolType.Perpetual)
 				{
 					this.UpdateSubscription(symbol, StringTable.OpenInterestTopic(), subscribe, true);
 					this.UpdateSubscription(symbol, StringTable.FundingRateTopic(), subscribe, true);
@@ -475,7 +476,7 @@ namespace WooXVendor.Connection
 
 		private void OnStreamMessage(StreamMetadata metadata, object message)
 		{
-			Market.SymbolSubscription subscription;
+			WooXSymbolSubscription subscription;
 			// Messages for a stream name that has no subscription, for example after an
 			// unsubscribe, are dropped without raising any event.
 			if (!this.subscriptionsByTopic.TryGetValue(metadata.Name, out subscription))
@@ -488,7 +489,7 @@ namespace WooXVendor.Connection
 				this.TradeReceived?.Invoke(subscription.Symbol, trade);
 				return;
 			}
-			Market.WooXQuote quote = message as Market.WooXQuote;
+			WooXQuote quote = message as WooXQuote;
 			if (quote != null)
 			{
 				// A quote reaches listeners only when TryUpdate accepts it, so a rejected update
@@ -499,16 +500,16 @@ namespace WooXVendor.Connection
 				}
 				return;
 			}
-			WooXOrderBookUpdate orderBookUpdate = message as WooXOrderBookUpdate;
+			WooXDepthUpdate orderBookUpdate = message as WooXDepthUpdate;
 			if (orderBookUpdate != null)
 			{
 				// Order book changes are not raised here; the order book manager raises
 				// OrderBookUpdated or OrderBookResynced through the handlers attached when the
 				// subscription was created.
-				subscription.OrderBookManager.Apply(orderBookUpdate);
+				subscription.OrderBookManager.ProcessUpdate(orderBookUpdate);
 				return;
 			}
-			Market.WooXTicker ticker = message as Market.WooXTicker;
+			WooXTicker ticker = message as WooXTicker;
 			if (ticker != null)
 			{
 				// Checked before TryUpdate, because TryUpdate sets LastTicker; listeners learn
@@ -522,7 +523,7 @@ namespace WooXVendor.Connection
 				}
 				return;
 			}
-			Market.WooXMarkPrice markPrice = message as Market.WooXMarkPrice;
+			WooXPriceUpdate markPrice = message as WooXPriceUpdate;
 			if (markPrice != null)
 			{
 				if (subscription.TryUpdate(markPrice))
@@ -531,25 +532,25 @@ namespace WooXVendor.Connection
 				}
 				return;
 			}
-			Market.WooXOpenInterest openInterest = message as Market.WooXOpenInterest;
+			WooXOpenInterest openInterest = message as WooXOpenInterest;
 			if (openInterest != null)
 			{
 				subscription.TryUpdate(openInterest);
 				return;
 			}
-			Market.WooXFundingRate fundingRate = message as Market.WooXFundingRate;
+			WooXFundingRate fundingRate = message as WooXFundingRate;
 			if (fundingRate != null)
 			{
 				subscription.TryUpdate(fundingRate);
 			}
 		}
 
-		protected WooXRestResponse<T> GetRestResponse<T>(string url, Market.RequestWaiter waiter, CancellationToken cancellationToken)
+		protected WooXRestResponse<T> GetRestResponse<T>(string url, global::WooXConnector.WooXRateLimiter waiter, CancellationToken cancellationToken)
 		{
 			return this.SendGet<WooXRestResponse<T>>(url, waiter, cancellationToken);
 		}
 
-		protected T SendGet<T>(string url, Market.RequestWaiter waiter, CancellationToken cancellationToken) where T : Market.WooXResponseBase, new()
+		protected T SendGet<T>(string url, global::WooXConnector.WooXRateLimiter waiter, CancellationToken cancellationToken) where T : WooXResponseBase, new()
 		{
 			return this.SendRequest<T>(delegate()
 			{
@@ -562,7 +563,7 @@ namespace WooXVendor.Connection
 		/// Waits on the rate limit waiter, sends the request, times it and turns the JSON body into
 		/// T. Every exception becomes a new T, so callers always get an object back.
 		/// </summary>
-		protected T SendRequest<T>(Func<HttpResponseMessage> send, Market.RequestWaiter waiter, CancellationToken cancellationToken, bool measureRoundTrip = true) where T : Market.WooXResponseBase, new()
+		protected T SendRequest<T>(Func<HttpResponseMessage> send, global::WooXConnector.WooXRateLimiter waiter, CancellationToken cancellationToken, bool measureRoundTrip = true) where T : WooXResponseBase, new()
 		{
 			T result;
 			try
@@ -618,14 +619,14 @@ namespace WooXVendor.Connection
 		/// Loads pages 1, 2, 3 and so on and joins their rows in the order they arrive. Cancelling
 		/// stops before the next page and returns the rows gathered so far.
 		/// </summary>
-		protected T[] LoadPages<T>(Func<int, WooXPage<T[]>> loadPage, CancellationToken cancellationToken)
+		protected T[] LoadPages<T>(Func<int, WooXPagedResponse<T[]>> loadPage, CancellationToken cancellationToken)
 		{
 			int num = 1;
 			bool flag = true;
 			List<T> list = new List<T>();
 			while (flag && !cancellationToken.IsCancellationRequested)
 			{
-				WooXPage<T[]> page = (loadPage != null) ? loadPage(num) : null;
+				WooXPagedResponse<T[]> page = (loadPage != null) ? loadPage(num) : null;
 				// A null or empty page ends the loop, so a first page with no rows returns an
 				// empty array, not null.
 				if (((page != null) ? page.Result : null) == null || page.Result.Length == 0)
@@ -649,14 +650,14 @@ namespace WooXVendor.Connection
 		/// Like LoadPages, but keeps only rows with from &lt; Time &lt;= to, and stops on the first
 		/// row past to.
 		/// </summary>
-		protected T[] LoadPagesInRange<T>(Func<int, WooXPage<T[]>> loadPage, DateTime from, DateTime to, CancellationToken cancellationToken) where T : WooXTimedItem
+		protected T[] LoadPagesInRange<T>(Func<int, WooXPagedResponse<T[]>> loadPage, DateTime from, DateTime to, CancellationToken cancellationToken) where T : WooXTimedItem
 		{
 			int num = 1;
 			bool flag = true;
 			List<T> list = new List<T>();
 			while (flag && !cancellationToken.IsCancellationRequested)
 			{
-				WooXPage<T[]> page = (loadPage != null) ? loadPage(num) : null;
+				WooXPagedResponse<T[]> page = (loadPage != null) ? loadPage(num) : null;
 				if (((page != null) ? page.Result : null) == null || page.Result.Length == 0)
 				{
 					break;
@@ -708,7 +709,7 @@ namespace WooXVendor.Connection
 		bool IWooXMarketTopicTypeParser.TryParse(string topic, out string topicType)
 		{
 			topicType = null;
-			Market.SymbolSubscription subscription;
+			WooXSymbolSubscription subscription;
 			return this.subscriptionsByTopic.TryGetValue(topic, out subscription) && subscription.TryParseTopicType(topic, out topicType);
 		}
 
@@ -737,16 +738,16 @@ namespace WooXVendor.Connection
 			return new WooXStreamConnectionAdapter(this.serializerSettings, this, null);
 		}
 
-		private readonly Market.WooXConnectionSettings settings;
+		private readonly ConnectionConfiguration settings;
 		protected readonly JsonSerializer serializer;
 		protected readonly JsonSerializerSettings serializerSettings;
-		private readonly Market.WooXStreamListener streamListener;
+		private readonly WooXStreamListener streamListener;
 		private readonly IStreamConnectionManager streamConnectionManager;
 		private readonly HttpClient httpClient;
-		private readonly ConcurrentDictionary<string, Market.SymbolSubscription> subscriptionsByTopic;
-		private readonly ConcurrentDictionary<WooXSymbol, Market.SymbolSubscription> subscriptionsBySymbol;
+		private readonly ConcurrentDictionary<string, WooXSymbolSubscription> subscriptionsByTopic;
+		private readonly ConcurrentDictionary<WooXSymbol, WooXSymbolSubscription> subscriptionsBySymbol;
 		private bool isConnected;
 		private TimeSpan roundTripTime;
-		protected Market.WooXRequestWaiters waiters;
+		protected global::WooXConnector.WooXRateLimits waiters;
 	}
 }

@@ -24,7 +24,7 @@ namespace WooXVendor.Models
     /// The JSON name 24h_close starts with a digit and cannot be a C# identifier, so the attribute
     /// maps it to ClosePrice.
     /// </summary>
-    internal class WooXTicker
+    internal partial class WooXTicker
     {
         private string symbol;
         private double? markPrice;
@@ -56,7 +56,7 @@ namespace WooXVendor.Models
     /// The timestamp has no JsonProperty attribute, so it is filled by the caller rather than read
     /// from this object's JSON.
     /// </summary>
-    internal class WooXPriceUpdate
+    internal partial class WooXPriceUpdate
     {
         private double? price;
         
@@ -76,7 +76,7 @@ namespace WooXVendor.Models
     /// Sizes sit next to their prices; like the price update, the timestamp has no JsonProperty
     /// attribute.
     /// </summary>
-    internal class WooXQuote
+    internal partial class WooXQuote
     {
         private double? askPrice;
         private double? askSize;

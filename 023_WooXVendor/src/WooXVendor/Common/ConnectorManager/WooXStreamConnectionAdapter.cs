@@ -8,8 +8,8 @@ using System;
 using System.Collections.Concurrent;
 using System.Threading;
 using TradingPlatform.BusinessLayer.Integration;
-using WooXVendor.Core;
-using WooXVendor.Streaming;
+using global::WooXVendor.Core;
+using global::WooXVendor.Streaming;
 
 /// <summary>
 /// Sends subscriptions, pings and request/reply calls over the stream and turns incoming JSON into
@@ -71,7 +71,7 @@ public class WooXStreamConnectionAdapter : IStreamConnectionAdapter
 
     public object SendRequest(object message, CancellationToken cancellationToken)
     {
-        if (message is not SendRequestMessage request)
+        if (message is not WooXWsRequest request)
         {
             return null;
         }
@@ -201,7 +201,7 @@ public class WooXStreamConnectionAdapter : IStreamConnectionAdapter
                 }
             case Constants.S34:
                 {
-                    message = ToResponseMessage<OrderBookSnapshotResponse>();
+                    message = ToResponseMessage<WooXDepthUpdate>();
                     break;
                 }
             case Constants.S35:
@@ -221,7 +221,7 @@ public class WooXStreamConnectionAdapter : IStreamConnectionAdapter
                 }
             case Constants.S38:
                 {
-                    message = ToResponseMessage<TradeResponseMessage>();
+                    message = ToResponseMessage<WooXTradeUpdate>();
                     break;
                 }
             case Constants.S39:
@@ -236,7 +236,7 @@ public class WooXStreamConnectionAdapter : IStreamConnectionAdapter
                 }
             case Constants.S41:
                 {
-                    message = ToResponseMessage<TickerResponseMessage>();
+                    message = ToResponseMessage<Models.WooXTicker>();
                     break;
                 }
             case Constants.S42:

@@ -1,0 +1,20 @@
+
+namespace WooXVendor
+{
+    /// <summary>
+    /// The exchange access the inner vendor is built on (WooXVendor.Connect creates it from the connection's
+    /// configuration; WooXMarketDataVendor and the trading vendor take it). Here it holds the public market connector.
+    /// </summary>
+    internal class WooXApiClient
+    {
+        public WooXApiClient(ConnectionConfiguration configuration)
+        {
+            this.Configuration = configuration;
+            this.Connector = new Connection.WooXConnector(configuration);
+        }
+
+        internal ConnectionConfiguration Configuration { get; }
+
+        internal Connection.WooXConnector Connector { get; }
+    }
+}
