@@ -21,4 +21,6 @@ public enum ComparingType
     Numeric = Double,
     @double = Double,
     Boolean = Bool,
+    Money = Double,
+    Number = Double,
 }

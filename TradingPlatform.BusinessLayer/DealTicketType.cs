@@ -7,4 +7,9 @@ public enum DealTicketType
     Refuse,
     Warning,
     Alert,
+    Information = Info,
+    ConnectionError,
+    Licence,
+    NewVersion,
+    UpdateVersion,
 }

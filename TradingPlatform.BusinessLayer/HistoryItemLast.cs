@@ -19,6 +19,11 @@ public partial class HistoryItemLast : HistoryItem
             or PriceType.Median or PriceType.Typical or PriceType.Weighted => this.Price,
         PriceType.Volume => this.Volume,
         PriceType.Ticks => 1,
+        PriceType.Aggressor => (int)this.AggressorFlag,
+        PriceType.TickDirection => (int)this.TickDirection,
+        PriceType.OpenInterest => this.OpenInterest,
+        PriceType.FundingRate => this.FundingRate,
+        PriceType.QuoteAssetVolume => this.QuoteAssetVolume,
         _ => double.NaN
     };
 }

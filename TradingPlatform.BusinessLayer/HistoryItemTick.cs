@@ -23,6 +23,8 @@ public partial class HistoryItemTick : HistoryItem
         PriceType.AskSize => this.AskSize,
         PriceType.Volume => this.BidSize + this.AskSize,
         PriceType.Ticks => 1,
+        PriceType.BidTickDirection => (int)this.BidTickDirection,
+        PriceType.AskTickDirection => (int)this.AskTickDirection,
         PriceType.Open or PriceType.High or PriceType.Low or PriceType.Close or PriceType.Last
             or PriceType.Median or PriceType.Typical or PriceType.Weighted => double.IsNaN(this.Bid) ? this.Ask : this.Bid,
         _ => double.NaN

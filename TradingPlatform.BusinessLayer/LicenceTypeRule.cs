@@ -10,4 +10,5 @@ public static class LicenceTypeRule
     public const string OneClickCharting = "{LicenceTypeRule.OneClickCharting}";
     public const string OneClickPortfolio = "{LicenceTypeRule.OneClickPortfolio}";
     public const string MarketByPrice = "{LicenceTypeRule.MarketByPrice}";
+    public const string OtpAccountAuthentification = "{LicenceTypeRule.OtpAccountAuthentification}";
 }

@@ -18,4 +18,5 @@ public enum LoggingLevel
     LoadingHistory,
     DataLatency,
     Application,
+    TimeStamp,
 }

@@ -21,4 +21,8 @@ public enum PriceType
     Median,
     Typical,
     Weighted,
+    Aggressor,
+    TickDirection,
+    BidTickDirection,
+    AskTickDirection,
 }

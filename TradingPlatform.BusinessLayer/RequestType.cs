@@ -14,4 +14,7 @@ public enum RequestType
     GetStrikes,
     GetFutureContracts,
     PlaceMultiOrder,
+    GetNews,
+    GetNewsArticleContent,
+    SubscribeNews,
 }

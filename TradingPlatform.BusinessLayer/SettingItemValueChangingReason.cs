@@ -6,4 +6,5 @@ public enum SettingItemValueChangingReason
     Populating,
     UserInput,
     Gui = UserInput,
+    User = UserInput,
 }

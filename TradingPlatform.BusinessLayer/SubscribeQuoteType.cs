@@ -11,4 +11,5 @@ public enum SubscribeQuoteType
     BidAsk = Level2,
     LevelLast = Last,
     MarkPrice = Mark,
+    Trade = Last,
 }

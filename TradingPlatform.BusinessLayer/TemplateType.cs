@@ -13,4 +13,5 @@ public enum TemplateType
     TableHeader,
     TableHeaderCell,
     TableRow,
+    Volume,
 }

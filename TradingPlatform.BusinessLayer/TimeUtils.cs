@@ -3,7 +3,7 @@ using System.Globalization;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The platform's clock (UTC, corrected by the server's offset) and the selected time zone's conversions.</summary>
-public sealed class TimeUtils
+public sealed partial class TimeUtils
 {
     public TimeZone SelectedTimeZone { get; set; } = TimeZone.Local;
 

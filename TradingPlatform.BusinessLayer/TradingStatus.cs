@@ -8,6 +8,7 @@ public enum TradingStatus
 
     Normal = Allowed,
     Avaliable = Allowed,
+    Demo = 2,
 }
 
 public sealed partial class Core

@@ -9,4 +9,6 @@ public enum VisibilityMode
     Simple,
     OnlyChildRow,
     ALL,
+    Invisible = Hidden,
+    VisibleInOnlyEditMode = ALL + 1,
 }

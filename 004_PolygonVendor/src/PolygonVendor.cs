@@ -61,9 +61,9 @@ namespace PolygonVendor
 
 		private CancellationTokenSource cancellationTokenSource;
 
-		private 냂.냂넎 dayBarProcessor;
+		private DayBarUpdateManager dayBarProcessor;
 
-		private readonly ConcurrentDictionary<string, 냂.냂너> newsById;
+		private readonly ConcurrentDictionary<string, NewsResponseObj> newsById;
 
 		private NewsRealtimeByTimerUpdater newsUpdater;
 
@@ -81,14 +81,14 @@ namespace PolygonVendor
 				{
 					List<SelectItem> stocksSocketTypes = new List<SelectItem>
 					{
-						new SelectItem(낷.낷낞.낥냍.GetDescription(), 0),
-						new SelectItem(낷.낷낞.낥냉.GetDescription(), 1),
-						new SelectItem(낷.낷낞.낥냰.GetDescription(), 2)
+						new SelectItem(Models.ApiPlan.None.GetDescription(), 0),
+						new SelectItem(Models.ApiPlan.Delayed.GetDescription(), 1),
+						new SelectItem(Models.ApiPlan.RealTime.GetDescription(), 2)
 					};
 					List<SelectItem> socketTypes = new List<SelectItem>
 					{
-						new SelectItem(낷.낷낞.낥냍.GetDescription(), 0),
-						new SelectItem(낷.낷낞.낥냰.GetDescription(), 2)
+						new SelectItem(Models.ApiPlan.None.GetDescription(), 0),
+						new SelectItem(Models.ApiPlan.RealTime.GetDescription(), 2)
 					};
 					return new List<SettingItem>
 					{
@@ -111,16 +111,16 @@ namespace PolygonVendor
 		{
 			// Runs once per process, before any instance, using both the platform and vendor
 			// assembly locations.
-			낷.낷냅.낿(typeof(TradingPlatform.BusinessLayer.Core).Assembly.Location);
-			낷.낷냅.낿(typeof(PolygonVendor).Assembly.Location);
-			낷.낷넍.낿(typeof(TradingPlatform.BusinessLayer.Core).Assembly, typeof(PolygonVendor).Assembly);
+			Helpers.SignatureVerifier.EnsureSigned(typeof(TradingPlatform.BusinessLayer.Core).Assembly.Location);
+			Helpers.SignatureVerifier.EnsureSigned(typeof(PolygonVendor).Assembly.Location);
+			Helpers.AssemblyIntegrityChecker.Verify(typeof(TradingPlatform.BusinessLayer.Core).Assembly, typeof(PolygonVendor).Assembly);
 		}
 
 		public PolygonVendor()
 		{
 			symbols = new ConcurrentDictionary<string, PolygonSymbol>();
 			pairToSymbolId = new ConcurrentDictionary<string, string>();
-			newsById = new ConcurrentDictionary<string, 냂.냂너>();
+			newsById = new ConcurrentDictionary<string, NewsResponseObj>();
 		}
 
 		public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
@@ -139,23 +139,23 @@ namespace PolygonVendor
 			{
 				return ConnectionResult.CreateFail(loc._(a.g.냭(), null, a.g.낷()));
 			}
-			낷.낷낞 stocksSocketType = 낷.낷낞.낥냍;
+			Models.ApiPlan stocksSocketType = Models.ApiPlan.None;
 			itemByPath = connectRequestParameters.ConnectionSettings.GetItemByPath(a.g.너(), a.g.난());
 			if (itemByPath != null)
 			{
-				stocksSocketType = (낷.낷낞)((SelectItem)itemByPath.Value).Value;
+				stocksSocketType = (Models.ApiPlan)((SelectItem)itemByPath.Value).Value;
 			}
-			낷.낷낞 forexSocketType = 낷.낷낞.낥냍;
+			Models.ApiPlan forexSocketType = Models.ApiPlan.None;
 			itemByPath = connectRequestParameters.ConnectionSettings.GetItemByPath(a.g.너(), a.g.냣());
 			if (itemByPath != null)
 			{
-				forexSocketType = (낷.낷낞)((SelectItem)itemByPath.Value).Value;
+				forexSocketType = (Models.ApiPlan)((SelectItem)itemByPath.Value).Value;
 			}
-			낷.낷낞 cryptoSocketType = 낷.낷낞.낥냍;
+			Models.ApiPlan cryptoSocketType = Models.ApiPlan.None;
 			itemByPath = connectRequestParameters.ConnectionSettings.GetItemByPath(a.g.너(), a.g.넎());
 			if (itemByPath != null)
 			{
-				cryptoSocketType = (낷.낷낞)((SelectItem)itemByPath.Value).Value;
+				cryptoSocketType = (Models.ApiPlan)((SelectItem)itemByPath.Value).Value;
 			}
 			connectRequestParameters.ConnectingProgress.Report(a.g.냤());
 			List<WebSocket> list = new List<WebSocket>();
@@ -164,7 +164,7 @@ namespace PolygonVendor
 			if (stocksSocketType != 0)
 			{
 				// The stocks feed has two address choices, picked by the selected socket type.
-				stocksSocket = new WebSocket((stocksSocketType == 낷.낷낞.낥냉) ? a.g.낙() : a.g.냡(), a.g.낗(), null, null, a.g.낗(), a.g.낗(), WebSocketVersion.None, null, SslProtocols.Tls | SslProtocols.Tls11 | SslProtocols.Tls12, 0);
+				stocksSocket = new WebSocket((stocksSocketType == Models.ApiPlan.Delayed) ? a.g.낙() : a.g.냡(), a.g.낗(), null, null, a.g.낗(), a.g.낗(), WebSocketVersion.None, null, SslProtocols.Tls | SslProtocols.Tls11 | SslProtocols.Tls12, 0);
 				stocksSocket.MessageReceived += OnMessageReceived;
 				stocksSocket.Error += OnStocksSocketError;
 				stocksSocket.Open();
@@ -227,7 +227,7 @@ namespace PolygonVendor
 				{
 					// Authentication is sent only after every socket reported connected; the key
 					// goes as the message parameter.
-					낷.낷낮.낿(stocksSocket, new 냂.냂낙
+					Helpers.WebSocketExtensions.SendMessage(stocksSocket, new PolygonAuthRequest
 					{
 						Params = apiKey
 					});
@@ -241,7 +241,7 @@ namespace PolygonVendor
 			{
 				if (forexSocket.State == WebSocketState.Open)
 				{
-					낷.낷낮.낿(forexSocket, new 냂.냂낙
+					Helpers.WebSocketExtensions.SendMessage(forexSocket, new PolygonAuthRequest
 					{
 						Params = apiKey
 					});
@@ -255,7 +255,7 @@ namespace PolygonVendor
 			{
 				if (cryptoSocket.State == WebSocketState.Open)
 				{
-					낷.낷낮.낿(cryptoSocket, new 냂.냂낙
+					Helpers.WebSocketExtensions.SendMessage(cryptoSocket, new PolygonAuthRequest
 					{
 						Params = apiKey
 					});
@@ -379,7 +379,7 @@ namespace PolygonVendor
 		public override void OnConnected(CancellationToken token)
 		{
 			base.OnConnected(token);
-			dayBarProcessor = new 냂.냂넎
+			dayBarProcessor = new DayBarUpdateManager
 			{
 				GetSymbolAction = delegate(string m)
 				{
@@ -391,9 +391,9 @@ namespace PolygonVendor
 					return value;
 				},
 				ApiKey = apiKey,
-				냥냀 = PushMessage
+				DayBarUpdated = PushMessage
 			};
-			dayBarProcessor.낿();
+			dayBarProcessor.Initialize();
 			cancellationTokenSource = new CancellationTokenSource();
 			CancellationToken updateToken = cancellationTokenSource.Token;
 			// The day bars are refreshed every 500 ms until Disconnect cancels the token. Wait
@@ -402,7 +402,7 @@ namespace PolygonVendor
 			{
 				while (!updateToken.IsCancellationRequested)
 				{
-					dayBarProcessor?.낒();
+					dayBarProcessor?.UpdateOutdated();
 					Task.Delay(500, updateToken).Wait(updateToken);
 				}
 			}, updateToken);
@@ -466,7 +466,7 @@ namespace PolygonVendor
 			// The fixed forex and crypto exchanges come first. Stock exchanges use the MIC when
 			// there is one and the code otherwise; cancellation returns what has been gathered so
 			// far.
-			foreach (PolygonStockExchange item in 냂.냂낷.낒(apiKey))
+			foreach (PolygonStockExchange item in PolygonRestClient.GetStockExchanges(apiKey))
 			{
 				if (token.IsCancellationRequested)
 				{
@@ -509,14 +509,14 @@ namespace PolygonVendor
 					{
 						try
 						{
-							냂.냂낟 response = 냂.냂낷.낿(apiKey, requestParameters.FilterName, exchange, market, tickerType, 1000);
+							SymbolsResponse response = PolygonRestClient.GetTickers(apiKey, requestParameters.FilterName, exchange, market, tickerType, 1000);
 							string nextUrl = response.NextUrl;
 							ProcessSearchResults(requestParameters, list, response);
 							// Follows NextUrl pages until none is left, with 1000 results
 							// requested per page.
 							while (!string.IsNullOrEmpty(nextUrl))
 							{
-								response = 냂.냂낷.냎<냂.냂낟>(response.NextUrl, apiKey);
+								response = PolygonRestClient.GetFromUri<SymbolsResponse>(response.NextUrl, apiKey);
 								nextUrl = response.NextUrl;
 								ProcessSearchResults(requestParameters, list, response);
 							}
@@ -536,7 +536,7 @@ namespace PolygonVendor
 			return list.GroupBy((MessageSymbolInfo m) => m.Id).Select((IGrouping<string, MessageSymbolInfo> m) => m.First()).ToList();
 		}
 
-		private void ProcessSearchResults(SearchSymbolsRequestParameters m, List<MessageSymbolInfo> n, 냂.냂낟 o)
+		private void ProcessSearchResults(SearchSymbolsRequestParameters m, List<MessageSymbolInfo> n, SymbolsResponse o)
 		{
 			if (o.Results == null)
 			{
@@ -565,7 +565,7 @@ namespace PolygonVendor
 		{
 			if (!symbols.TryGetValue(requestParameters.SymbolId, out var value))
 			{
-				냂.냂낟 response = 냂.냂낷.낿(apiKey, requestParameters.SymbolId, string.Empty, string.Empty, string.Empty, 1);
+				SymbolsResponse response = PolygonRestClient.GetTickers(apiKey, requestParameters.SymbolId, string.Empty, string.Empty, string.Empty, 1);
 				if (response == null)
 				{
 					return null;
@@ -693,7 +693,7 @@ namespace PolygonVendor
 		{
 			try
 			{
-				냂.냂냭 details = 냂.냂낷.낿(apiKey, m.Id);
+				SymbolsResponseObj details = PolygonRestClient.GetTickerDetails(apiKey, m.Id);
 				if (!string.IsNullOrEmpty(details.Lei))
 				{
 					m.SymbolAdditionalInfo.Add(new AdditionalInfoItem
@@ -941,12 +941,12 @@ namespace PolygonVendor
 			{
 				// Bar history asks by period multiplier and lower-cased base period, with the
 				// range in Unix milliseconds.
-				냂.냂냼 aggregatesResponse = 냂.냂낷.낿(this.apiKey, requestParameters.SymbolId, historyAggregationTime.Period.PeriodMultiplier, historyAggregationTime.Period.BasePeriod.ToString().ToLowerInvariant(), new DateTimeOffset(requestParameters.FromTime).ToUnixTimeMilliseconds().ToString(), new DateTimeOffset(requestParameters.ToTime).ToUnixTimeMilliseconds().ToString());
+				PolygonAggregatesResponse aggregatesResponse = PolygonRestClient.GetAggregates(this.apiKey, requestParameters.SymbolId, historyAggregationTime.Period.PeriodMultiplier, historyAggregationTime.Period.BasePeriod.ToString().ToLowerInvariant(), new DateTimeOffset(requestParameters.FromTime).ToUnixTimeMilliseconds().ToString(), new DateTimeOffset(requestParameters.ToTime).ToUnixTimeMilliseconds().ToString());
 				if (aggregatesResponse.Results == null)
 				{
 					return new List<IHistoryItem>();
 				}
-				return aggregatesResponse.Results.Select((냂.냂냶 m) => new HistoryItemBar
+				return aggregatesResponse.Results.Select((PolygonAggregate m) => new HistoryItemBar
 				{
 					TicksLeft = DateTimeOffset.FromUnixTimeMilliseconds(m.Time).DateTime.Ticks,
 					Open = m.Open,
@@ -986,18 +986,18 @@ namespace PolygonVendor
 						return list;
 					}
 					List<IHistoryItem> list2 = new List<IHistoryItem>();
-					냂.냂낣 tradeResponse = 냂.냂낷.낿(this.apiKey, m.SymbolId, dateTime.ToString(a.g.냈()), num);
+					Data.PolygonTradesResponse tradeResponse = PolygonRestClient.GetStockTrades(this.apiKey, m.SymbolId, dateTime.ToString(a.g.냈()), num);
 					if (tradeResponse.Ticks == null)
 					{
 						break;
 					}
-					foreach (냂.냂냮 stockTradeTick in tradeResponse.Ticks)
+					foreach (Data.PolygonTradeMessage stockTradeTick in tradeResponse.Ticks)
 					{
 						if (m.CancellationToken.IsCancellationRequested)
 						{
 							return list;
 						}
-						DateTime dateTime2 = 낷.낷낮.낿(stockTradeTick.SIPTime).DateTime;
+						DateTime dateTime2 = Helpers.WebSocketExtensions.FromUnixNanoseconds(stockTradeTick.SIPTime).DateTime;
 						// The cursor moves one nanosecond past every tick read, including skipped
 						// ones, so the next page starts after it.
 						num = stockTradeTick.SIPTime + 1;
@@ -1116,19 +1116,19 @@ namespace PolygonVendor
 					{
 						return list;
 					}
-					냂.냂낰 quoteResponse = 냂.냂낷.낒(this.apiKey, m.SymbolId, dateTime3.ToString(a.g.냈()), num5);
+					Data.PolygonQuotesResponse quoteResponse = PolygonRestClient.GetStockQuotes(this.apiKey, m.SymbolId, dateTime3.ToString(a.g.냈()), num5);
 					if (quoteResponse.Ticks == null)
 					{
 						return list;
 					}
 					List<IHistoryItem> list4 = new List<IHistoryItem>();
-					foreach (냂.냂넄 stockQuoteTick in quoteResponse.Ticks)
+					foreach (Data.PolygonQuoteMessage stockQuoteTick in quoteResponse.Ticks)
 					{
 						if (m.CancellationToken.IsCancellationRequested)
 						{
 							return list;
 						}
-						DateTime dateTime4 = 낷.낷낮.낿(stockQuoteTick.SIPTime).DateTime;
+						DateTime dateTime4 = Helpers.WebSocketExtensions.FromUnixNanoseconds(stockQuoteTick.SIPTime).DateTime;
 						num5 = stockQuoteTick.SIPTime + 1;
 						if (dateTime4 < m.FromTime)
 						{
@@ -1190,7 +1190,7 @@ namespace PolygonVendor
 					{
 						return list;
 					}
-					냂.냂낵 forexQuoteResponse = 냂.냂낷.낿(this.apiKey, n.BaseCurrencySymbol, n.CurrencySymbol, dateTime.ToString(a.g.냈()), num);
+					PolygonForexTicksResponse forexQuoteResponse = PolygonRestClient.GetForexTicks(this.apiKey, n.BaseCurrencySymbol, n.CurrencySymbol, dateTime.ToString(a.g.냈()), num);
 					if (forexQuoteResponse.Ticks == null)
 					{
 						return list;
@@ -1251,7 +1251,7 @@ namespace PolygonVendor
 					{
 						return list;
 					}
-					냂.냂났 cryptoTradeResponse = 냂.냂낷.낒(this.apiKey, n.BaseCurrencySymbol, n.CurrencySymbol, dateTime.ToString(a.g.냈()), num);
+					Data.PolygonCryptoTicks cryptoTradeResponse = PolygonRestClient.GetCryptoTrades(this.apiKey, n.BaseCurrencySymbol, n.CurrencySymbol, dateTime.ToString(a.g.냈()), num);
 					if (cryptoTradeResponse.Ticks == null)
 					{
 						return list;
@@ -1312,7 +1312,7 @@ namespace PolygonVendor
 					WebSocket webSocket = stocksSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂낗
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonSubscribeRequest
 						{
 							Params = a.g.넉() + parameters.SymbolId
 						});
@@ -1324,7 +1324,7 @@ namespace PolygonVendor
 					WebSocket webSocket = stocksSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂낗
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonSubscribeRequest
 						{
 							Params = a.g.낥() + parameters.SymbolId
 						});
@@ -1343,7 +1343,7 @@ namespace PolygonVendor
 						// A snapshot of the last quote is pushed first so the day bar has bid/ask
 						// before any stream update. A failure here is only logged, and the
 						// subscription still goes ahead.
-						냂.냂낽 lastQuoteResponse = 냂.냂낷.낿(this.apiKey, value.BaseCurrencySymbol, value.CurrencySymbol);
+						Data.CryptoQuoteLast lastQuoteResponse = PolygonRestClient.GetLastForexQuote(this.apiKey, value.BaseCurrencySymbol, value.CurrencySymbol);
 						this.PushMessage(new DayBar(parameters.SymbolId, DateTimeOffset.FromUnixTimeMilliseconds(lastQuoteResponse.LastQuote.TimeStamp).DateTime)
 						{
 							Bid = lastQuoteResponse.LastQuote.BidPrice,
@@ -1362,7 +1362,7 @@ namespace PolygonVendor
 					WebSocket webSocket = forexSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂낗
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonSubscribeRequest
 						{
 							Params = a.g.낼() + pair
 						});
@@ -1383,7 +1383,7 @@ namespace PolygonVendor
 					WebSocket webSocket = cryptoSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂낗
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonSubscribeRequest
 						{
 							Params = a.g.냽() + pair2
 						});
@@ -1395,7 +1395,7 @@ namespace PolygonVendor
 					WebSocket webSocket = cryptoSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂낗
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonSubscribeRequest
 						{
 							Params = a.g.낝() + pair2
 						});
@@ -1407,7 +1407,7 @@ namespace PolygonVendor
 					WebSocket webSocket = cryptoSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂낗
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonSubscribeRequest
 						{
 							Params = a.g.낹() + pair2
 						});
@@ -1417,7 +1417,7 @@ namespace PolygonVendor
 				}
 			}
 			// Runs for every subscribe type and market, even when nothing was sent to a socket.
-			dayBarProcessor.낿(parameters.SymbolId, historyType);
+			dayBarProcessor.Subscribe(parameters.SymbolId, historyType);
 		}
 
 		public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
@@ -1436,7 +1436,7 @@ namespace PolygonVendor
 					WebSocket webSocket = stocksSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂냕
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonUnsubscribeRequest
 						{
 							Params = a.g.넉() + parameters.SymbolId
 						});
@@ -1448,7 +1448,7 @@ namespace PolygonVendor
 					WebSocket webSocket = stocksSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂냕
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonUnsubscribeRequest
 						{
 							Params = a.g.낥() + parameters.SymbolId
 						});
@@ -1465,7 +1465,7 @@ namespace PolygonVendor
 					if (webSocket != null)
 					{
 						// Unsubscribe sends the symbol id, while subscribe used the pair key.
-						낷.낷낮.낿(webSocket, new 냂.냂냕
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonUnsubscribeRequest
 						{
 							Params = a.g.낼() + parameters.SymbolId
 						});
@@ -1481,7 +1481,7 @@ namespace PolygonVendor
 					WebSocket webSocket = cryptoSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂냕
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonUnsubscribeRequest
 						{
 							Params = a.g.냽() + parameters.SymbolId
 						});
@@ -1493,7 +1493,7 @@ namespace PolygonVendor
 					WebSocket webSocket = cryptoSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂냕
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonUnsubscribeRequest
 						{
 							Params = a.g.낝() + parameters.SymbolId
 						});
@@ -1505,7 +1505,7 @@ namespace PolygonVendor
 					WebSocket webSocket = cryptoSocket;
 					if (webSocket != null)
 					{
-						낷.낷낮.낿(webSocket, new 냂.냂냕
+						Helpers.WebSocketExtensions.SendMessage(webSocket, new PolygonUnsubscribeRequest
 						{
 							Params = a.g.낹() + parameters.SymbolId
 						});
@@ -1524,13 +1524,13 @@ namespace PolygonVendor
 		public override IEnumerable<MessageNewsHeadline> GetNews(GetNewsRequestParameters requestParameters)
 		{
 			List<MessageNewsHeadline> list = new List<MessageNewsHeadline>();
-			냂.냂난 newsResponse = 냂.냂낷.낿(this.apiKey, requestParameters.From, requestParameters.To, string.Empty, 1000);
+			NewsResponse newsResponse = PolygonRestClient.GetNews(this.apiKey, requestParameters.From, requestParameters.To, string.Empty, 1000);
 			ProcessNews(newsResponse, list, requestParameters);
 			// Follows NextUrl until it is empty. Headlines outside From–To are dropped in
 			// ProcessNews.
 			while (!string.IsNullOrEmpty(newsResponse.NextUrl))
 			{
-				newsResponse = 냂.냂낷.냎<냂.냂난>(newsResponse.NextUrl, this.apiKey);
+				newsResponse = PolygonRestClient.GetFromUri<NewsResponse>(newsResponse.NextUrl, this.apiKey);
 				ProcessNews(newsResponse, list, requestParameters);
 			}
 			return list;
@@ -1556,13 +1556,13 @@ namespace PolygonVendor
 			newsUpdater.UnsubscribeNewsUpdates(parameters);
 		}
 
-		private void ProcessNews(냂.냂난 m, List<MessageNewsHeadline> n, GetNewsRequestParameters o)
+		private void ProcessNews(NewsResponse m, List<MessageNewsHeadline> n, GetNewsRequestParameters o)
 		{
 			if (m.Results == null)
 			{
 				return;
 			}
-			foreach (냂.냂너 result in m.Results)
+			foreach (NewsResponseObj result in m.Results)
 			{
 				if (!(result.published_utc < o.From) && !(result.published_utc > o.To))
 				{
@@ -1594,10 +1594,10 @@ namespace PolygonVendor
 				{
 					Converters = 
 					{
-						new 냂.냂낭()
+						new PolygonMessageConverter()
 					}
 				};
-				냂.냂낒[] array = JsonConvert.DeserializeObject<냂.냂낒[]>(value, settings);
+				PolygonMessage[] array = JsonConvert.DeserializeObject<PolygonMessage[]>(value, settings);
 				for (int i = 0; i < array.Length; i++)
 				{
 					ProcessMessage(array[i]);
@@ -1719,9 +1719,9 @@ namespace PolygonVendor
 			return result;
 		}
 
-		private void ProcessMessage(냂.냂낒 m)
+		private void ProcessMessage(PolygonMessage m)
 		{
-			if (m is 냂.냂냞 statusMessage)
+			if (m is PolygonStatusMessage statusMessage)
 			{
 				string text = statusMessage.Status;
 				if (text == a.g.냙() || text == a.g.넅() || text == a.g.냑())
@@ -1745,7 +1745,7 @@ namespace PolygonVendor
 					$"{statusMessage.Event}{a.g.낞()}{statusMessage.Status}{a.g.낞()}{statusMessage.Message}", LoggingLevel.System);
 				return;
 			}
-			if (m is 냂.냂넑 stockTrade)
+			if (m is PolygonStockTrade stockTrade)
 			{
 				Last message = new Last(stockTrade.Symbol, Math.Round(stockTrade.Price, 2), stockTrade.Size, DateTimeOffset.FromUnixTimeMilliseconds(stockTrade.TradeTimestamp).DateTime);
 				// The flag is worked out from the last bid/ask collected from the quote stream for
@@ -1764,7 +1764,7 @@ namespace PolygonVendor
 				}
 				return;
 			}
-			if (m is 냂.냂냟 stockQuote)
+			if (m is PolygonStockQuote stockQuote)
 			{
 				Quote quote = new Quote(stockQuote.Symbol, Math.Round(stockQuote.BidPrice, 2), stockQuote.BidSize, Math.Round(stockQuote.AskPrice, 2), stockQuote.AskSize, DateTimeOffset.FromUnixTimeMilliseconds(stockQuote.TradeTimestamp).DateTime);
 				try
@@ -1783,7 +1783,7 @@ namespace PolygonVendor
 				}
 				return;
 			}
-			if (m is 냂.냂날 forexQuote)
+			if (m is PolygonCurrencyQuote forexQuote)
 			{
 				// Forex and crypto messages name a pair, not a symbol. Only pairs registered by
 				// SubscribeSymbol are handled; others are dropped.
@@ -1801,7 +1801,7 @@ namespace PolygonVendor
 				}
 				return;
 			}
-			if (m is 냂.냂냧 cryptoQuote)
+			if (m is PolygonPairQuote cryptoQuote)
 			{
 				if (!pairToSymbolId.TryGetValue(cryptoQuote.Pair, out var value2))
 				{
@@ -1816,7 +1816,7 @@ namespace PolygonVendor
 				}
 				return;
 			}
-			if (m is 냂.냂냪 cryptoTrade)
+			if (m is PolygonPairTrade cryptoTrade)
 			{
 				if (!pairToSymbolId.TryGetValue(cryptoTrade.Pair, out var value3))
 				{
@@ -1834,7 +1834,7 @@ namespace PolygonVendor
 				}
 				return;
 			}
-			if (m is 냂.냂넏 cryptoBook)
+			if (m is PolygonPairBook cryptoBook)
 			{
 				if (!pairToSymbolId.TryGetValue(cryptoBook.Pair, out var value4))
 				{

@@ -6,7 +6,7 @@ namespace TradingPlatform.BusinessLayer.Utils;
 /// Works out the side that started a trade where the feed does not say: a trade at or above the symbol's last ask was
 /// a buy, at or below the last bid a sell; between them it is not known.
 /// </summary>
-public sealed class AggressorFlagCalculator : IDisposable
+public sealed partial class AggressorFlagCalculator : IDisposable
 {
     private readonly ConcurrentDictionary<string, (double Bid, double Ask)> lastBidAsk = new();
 

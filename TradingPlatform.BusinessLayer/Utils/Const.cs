@@ -9,6 +9,9 @@ public static class Const
     /// <summary>The program's folder for temporary files (under the system's temp folder).</summary>
     public static string TEMP_PATH => Path.Combine(Path.GetTempPath(), "TradingPlatform");
 
+    /// <summary>The folder of the user's own plug-ins, scanned after the built-in ones (named by PLUGINS_FOLDER).</summary>
+    public static string CUSTOM_PLUGINS_PATH => Path.Combine(EXECUTING_FOLDER, PLUGINS_FOLDER);
+
     // Names of the program's own folders and setting keys; their texts are not in the repository, so each is a marker
     // made from its name.
     public const string SETTINGS_FOR_SYMBOL = "{Const.SETTINGS_FOR_SYMBOL}";

@@ -11,6 +11,6 @@ namespace PolygonVendor.Data
         [DataMember(Name = "symbol")]
         public string Symbol { get; set; }
         [DataMember(Name = "ticks")]
-        public PolygonVendor.RestApi.PolygonTradeTick[] Ticks { get; set; }
+        public global::PolygonVendor.RestApi.PolygonTradeTick[] Ticks { get; set; }
     }
 }

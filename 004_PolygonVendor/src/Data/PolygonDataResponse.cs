@@ -7,8 +7,8 @@ namespace PolygonVendor.Data
     /// Lists the closed generic tick batches so a serializer expecting this base type can accept
     /// them.
     /// </summary>
-    [KnownType(typeof(PolygonTicksResponse<PolygonTradeMessage>))]
-    [KnownType(typeof(PolygonTicksResponse<PolygonQuoteMessage>))]
+    [KnownType(typeof(PolygonStockTicksResponse<PolygonTradeMessage>))]
+    [KnownType(typeof(PolygonStockTicksResponse<PolygonQuoteMessage>))]
     [DataContract]
     internal class PolygonDataResponse : PolygonResponse
     {

@@ -6,7 +6,7 @@ namespace PolygonVendor.Data
     /// Adds no members; exists as the closed generic type named in the known-type lists.
     /// </summary>
     [DataContract]
-    sealed class PolygonQuotesResponse : PolygonTicksResponse<PolygonQuoteMessage>
+    sealed class PolygonQuotesResponse : PolygonStockTicksResponse<PolygonQuoteMessage>
     {
     }
 }

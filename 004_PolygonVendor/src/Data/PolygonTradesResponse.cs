@@ -6,7 +6,7 @@ namespace PolygonVendor.Data
     /// Adds no members; the trade counterpart of the quote batch response.
     /// </summary>
     [DataContract]
-    sealed class PolygonTradesResponse : PolygonTicksResponse<PolygonTradeMessage>
+    sealed class PolygonTradesResponse : PolygonStockTicksResponse<PolygonTradeMessage>
     {
     }
 }

@@ -12,7 +12,7 @@ internal static class WebSocketExtensions
 	/// </summary>
 	/// <param name="m">WebSocket</param>
 	/// <param name="n">Параметры отправляемого сообщения.</param>
-	internal static void SendMessage(this WebSocket m, 냂.냂낿 n)
+	internal static void SendMessage(this WebSocket m, PolygonRequest n)
 	{
 		try
 		{

@@ -13,11 +13,11 @@ using Newtonsoft.Json;
 
 namespace PolygonVendor.RestApi.Internal;
 
-internal static class PolygonRestClient
+internal static partial class PolygonRestClient
 {
     #region Helpers
 
-    const string BASE_URL = "https://api.polygon.io";
+    internal static string BASE_URL = "https://api.polygon.io";
     public const string POLYGON_API_HOST = "api.polygon.io";
     public const int CRYPTO_MAX_RESULTS_PER_CALL = 50000;
     public const int STOCKS_MAX_RESULTS_PER_CALL = 10000;
@@ -213,7 +213,7 @@ internal static class PolygonRestClient
     string req,
     NameValueCollection querystringCollection = null)
     {
-        var urb = new UriBuilder(PolygonStrings.BaseUrl())
+        var urb = new UriBuilder(BASE_URL)
         {
             Path = uri
         };
