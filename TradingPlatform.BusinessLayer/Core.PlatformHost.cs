@@ -23,4 +23,59 @@ public sealed partial class Core
         if (dealTicket != null)
             this.PushDealTicket(dealTicket.Header, dealTicket.Description, dealTicket.Type);
     }
+
+    /// <summary>The program's branding: the branding part found in the program's folder, else the program's own names
+    /// (set by <see cref="InitializeBrandingInformation"/>).</summary>
+    public IBrandingInformation BrandingInformation { get; private set; }
+
+    /// <summary>The version of the program (all its assemblies share one).</summary>
+    public Version CurrentVersion => typeof(Core).Assembly.GetName().Version;
+
+    /// <summary>The user's data folder of the program.</summary>
+    public string ApplicationDataFolder => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TradingPlatform");
+
+    /// <summary>Finds the branding among the parts of the program's folder (the first class that implements
+    /// <see cref="IBrandingInformation"/> and can be created); without one the program's own names serve.</summary>
+    public void InitializeBrandingInformation()
+    {
+        PartsLoader.LoadParts();
+        foreach (var type in PartsLoader.FindTypes<IBrandingInformation>())
+        {
+            if (type.GetConstructor(Type.EmptyTypes) == null)
+                continue;
+            try
+            {
+                this.BrandingInformation = (IBrandingInformation)Activator.CreateInstance(type);
+                return;
+            }
+            catch (Exception ex)
+            {
+                this.Loggers.Log(ex, $"Branding {type.FullName} can't be created");
+            }
+        }
+
+        this.BrandingInformation = new ProgramBrandingInformation();
+    }
+
+    /// <summary>The program's clock was changed: the offset to the servers' time is measured anew by the connections.</summary>
+    public void ForceTimeSync()
+    {
+        this.TimeUtils.ServerTimeOffset = TimeSpan.Zero;
+    }
+
+    /// <summary>Ends the program's work: every connection is disconnected.</summary>
+    public void Dispose()
+    {
+        foreach (var connection in this.Connections.All)
+        {
+            try
+            {
+                connection.Disconnect();
+            }
+            catch (Exception ex)
+            {
+                this.Loggers.Log(ex);
+            }
+        }
+    }
 }

@@ -9,4 +9,5 @@ public enum HistoryType
     BidAsk,
     Mark,
     Midpoint,
+    DOM_Quote = BidAsk,
 }

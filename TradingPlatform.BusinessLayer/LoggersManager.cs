@@ -48,6 +48,8 @@ public sealed partial class LoggersManager
             this.history.Add(loggerEvent);
             if (this.history.Count > MAX_HISTORY)
                 this.history.RemoveAt(0);
+            if (this.EnableAutoDeleting)
+                this.history.RemoveAll(e => e.Date < loggerEvent.Date.AddDays(-this.AutoDeletePeriod));
         }
 
         try

@@ -9,4 +9,5 @@ public enum SymbolVolumeType
     Ticks,
     /// <summary>The traded quantity, in units of the product.</summary>
     Units = Volume,
+    NotSupported = 2,
 }

@@ -58,6 +58,22 @@ public static class Serializer
         return DeserializeXML(path, new DeserializationInfo(factory) { Version = version });
     }
 
+    /// <summary>Restores the objects of an XML stream with the given factory and gives the program version it was saved by (null where it names none).</summary>
+    public static List<IXElementSerialization> DeserializeXML(Stream stream, out Version version, Func<XElement, IXElementSerialization> factory)
+    {
+        var root = XDocument.Load(stream).Root;
+        version = Version.TryParse(root?.Attribute("version")?.Value, out var saved) ? saved : null;
+        var info = new DeserializationInfo(factory) { Version = version };
+        var result = new List<IXElementSerialization>();
+        foreach (var node in root?.Elements() ?? Enumerable.Empty<XElement>())
+        {
+            var item = DeserializeNode(node, info);
+            if (item != null)
+                result.Add(item);
+        }
+        return result;
+    }
+
     /// <summary>Creates the object an element stands for (through the info's factory) and restores it.</summary>
     public static IXElementSerialization DeserializeNode(XElement node, DeserializationInfo deserializationInfo)
     {

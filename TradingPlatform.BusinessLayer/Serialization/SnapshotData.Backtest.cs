@@ -12,4 +12,15 @@ public partial class SnapshotData
     }
 
     public List<MessageOpenDeliveredAsset> OpenDeliveredAssetMessages { get; set; } = new();
+
+    /// <summary>
+    /// A snapshot read from the wire (the backtest console's result) carries only its protobuf members: the lists it
+    /// does not carry are empty, not missing, as its readers enumerate each of them.
+    /// </summary>
+    [ProtoBuf.ProtoAfterDeserialization]
+    private void OnDeserialized()
+    {
+        this.CryptoAccounts ??= new();
+        this.AssetBalances ??= new();
+    }
 }

@@ -30,5 +30,7 @@ public partial class SnapshotData : IXElementSerialization
         this.OrderMessages = restored.OrderMessages;
         this.PositionMessages = restored.PositionMessages;
         this.TradeMessages = restored.TradeMessages;
+        this.CryptoAccounts = restored.CryptoAccounts;
+        this.AssetBalances = restored.AssetBalances;
     }
 }

@@ -12,6 +12,12 @@ public static class Const
     /// <summary>The folder of the user's own plug-ins, scanned after the built-in ones (named by PLUGINS_FOLDER).</summary>
     public static string CUSTOM_PLUGINS_PATH => Path.Combine(EXECUTING_FOLDER, PLUGINS_FOLDER);
 
+    /// <summary>The program's cache of downloaded history (emptied by the host's Clear cache).</summary>
+    public static string HISTORY_PATH => Path.Combine(TEMP_PATH, "History");
+
+    /// <summary>The program's cache of volume analysis data (emptied by the host's Clear cache).</summary>
+    public static string VOLUME_ANALYSIS_PATH => Path.Combine(TEMP_PATH, "VolumeAnalysis");
+
     // Names of the program's own folders and setting keys; their texts are not in the repository, so each is a marker
     // made from its name.
     public const string SETTINGS_FOR_SYMBOL = "{Const.SETTINGS_FOR_SYMBOL}";
@@ -28,4 +34,10 @@ public static class Const
     public const string TEXT = "{Const.TEXT}";
     public const string IMAGE_PATH = "{Const.IMAGE_PATH}";
     public const string WINDOW_POSITION_TYPE = "{Const.WINDOW_POSITION_TYPE}";
+    public const string CONFIRM_CALLBACK = "{Const.CONFIRM_CALLBACK}";
+    public const string CURRENT_WORKSPACE_SIZE = "{Const.CURRENT_WORKSPACE_SIZE}";
+    public const string DEFAULT_PARAMETER = "{Const.DEFAULT_PARAMETER}";
+    public const string INITIAL_PARAMETER = "{Const.INITIAL_PARAMETER}";
+    public const string LOCATION = "{Const.LOCATION}";
+    public const string MANUALLY_CREATED = "{Const.MANUALLY_CREATED}";
 }

@@ -319,7 +319,7 @@ public sealed class SQLiteOrdersHistoryLocalStorage : SQLiteStorage, IOrdersHist
         {
             #region ReSharper disable
 
-            string sql = $"INSERT INTO {REQUEST} ({from}, {to}) VALUES ({item.From.Ticks}, {item.To.Ticks});"; // SQL
+            string sql = $"INSERT INTO {REQUEST} (\"{from}\", \"{to}\") VALUES ({item.From.Ticks}, {item.To.Ticks});"; // SQL
 
             #endregion
 
@@ -334,7 +334,7 @@ public sealed class SQLiteOrdersHistoryLocalStorage : SQLiteStorage, IOrdersHist
 
         #region ReSharper disable
 
-        string sql = $"SELECT {from}, {to} FROM {REQUEST};"; // SQL
+        string sql = $"SELECT \"{from}\", \"{to}\" FROM {REQUEST};"; // SQL
 
         #endregion
 
@@ -387,19 +387,19 @@ public sealed class SQLiteOrdersHistoryLocalStorage : SQLiteStorage, IOrdersHist
                        [order_id] = SQLiteType.TEXT,
                        [symbol_id] = SQLiteType.TEXT,
                        [account_id] = SQLiteType.TEXT,
-                       [last_update_time] = SQLiteType.INTEGER,
-                       [status] = SQLiteType.INTEGER,
+                       [last_update_time] = SQLiteType.INT,
+                       [status] = SQLiteType.INT,
                        [original_status] = SQLiteType.TEXT,
                        [order_type_id] = SQLiteType.TEXT,
-                       [total_quantity] = SQLiteType.INTEGER,
-                       [filled_quantity] = SQLiteType.INTEGER,
-                       [side] = SQLiteType.INTEGER,
-                       [time_in_force] = SQLiteType.INTEGER,
-                       [expiration_time] = SQLiteType.INTEGER,
-                       [price] = SQLiteType.INTEGER,
-                       [trigger_price] = SQLiteType.INTEGER,
-                       [trail_offset] = SQLiteType.INTEGER,
-                       [average_fill_price] = SQLiteType.INTEGER,
+                       [total_quantity] = SQLiteType.DOUBLE,
+                       [filled_quantity] = SQLiteType.DOUBLE,
+                       [side] = SQLiteType.INT,
+                       [time_in_force] = SQLiteType.INT,
+                       [expiration_time] = SQLiteType.INT,
+                       [price] = SQLiteType.DOUBLE,
+                       [trigger_price] = SQLiteType.DOUBLE,
+                       [trail_offset] = SQLiteType.DOUBLE,
+                       [average_fill_price] = SQLiteType.DOUBLE,
                        [position_id] = SQLiteType.TEXT,
                        [group_id] = SQLiteType.TEXT,
                        [comment] = SQLiteType.TEXT,
@@ -418,8 +418,8 @@ public sealed class SQLiteOrdersHistoryLocalStorage : SQLiteStorage, IOrdersHist
         using (SQLiteCommand ab = x.CreateTable(REQUEST,
                    new Dictionary<string, string>
                    {
-                       [from] = SQLiteType.INTEGER,
-                       [to] = SQLiteType.INTEGER
+                       [from] = SQLiteType.INT,
+                       [to] = SQLiteType.INT
                    }).WithTransaction(y))
         {
             ab.ExecuteNonQuery();

@@ -225,7 +225,7 @@ public sealed class SQLiteUserTradesLocalStorage : SQLiteStorage, IUserTradesLoc
 			["order_type_id"] = "TEXT",
 			["position_id"] = "TEXT",
 			["comment"] = "TEXT"
-		}, null, null).WithTransaction(transaction))
+		}).WithTransaction(transaction))
 		{
 			tradesCommand.ExecuteNonQuery();
 		}
@@ -238,7 +238,7 @@ public sealed class SQLiteUserTradesLocalStorage : SQLiteStorage, IUserTradesLoc
 		{
 			["from"] = "INTEGER",
 			["to"] = "INTEGER"
-		}, null, null).WithTransaction(transaction);
+		}).WithTransaction(transaction);
 		command.ExecuteNonQuery();
 	}
 
@@ -288,7 +288,7 @@ public sealed class SQLiteUserTradesLocalStorage : SQLiteStorage, IUserTradesLoc
 
 	private static void SaveTrades(SQLiteConnection connection, SQLiteTransaction transaction, IEnumerable<MessageTrade> trades)
 	{
-		string text = $"INSERT OR REPLACE INTO {"USER_TRADES"} ({TradeIdName},{SymbolIdName},{AccountIdName},{TimeName},{PriceName},{QuantityName},{SideName},{PositionImpactTypeName},{GrossPnlValueName},{GrossPnlAssetName},{NetPnlValueName},{NetPnlAssetName},{FeeValueName},{FeeAssetName},{OrderIdName},{OrderTypeIdName},{PositionIdName},{CommentName}) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)";
+		string text = $"INSERT OR REPLACE INTO {"USER_TRADES"} ({TradeIdName},{SymbolIdName},{AccountIdName},{TimeName},{PriceName},{QuantityName},{SideName},{PositionImpactTypeName},{GrossPnlValueName},{GrossPnlAssetName},{NetPnlValueName},{NetPnlAssetName},{FeeValueName},{FeeAssetName},{OrderIdName},{OrderTypeIdName},{PositionIdName},{CommentName}) VALUES ";
 		// The command holds 10 rows of 18 placeholders each, so a batch of 10 trades is inserted
 		// per execute.
 		SQLiteCommand command = connection.CreateCommandN(10, 18, text).WithTransaction(transaction);
@@ -349,7 +349,7 @@ public sealed class SQLiteUserTradesLocalStorage : SQLiteStorage, IUserTradesLoc
 	private static List<Interval<DateTime>> GetRequestsIntervals(SQLiteConnection connection, SQLiteTransaction transaction)
 	{
 		List<Interval<DateTime>> list = new List<Interval<DateTime>>();
-		string cmdText = $"SELECT {"from"}, {"to"} FROM {"REQUEST"}";
+		string cmdText = $"SELECT \"{"from"}\", \"{"to"}\" FROM {"REQUEST"}";
 		using (SQLiteCommand sQLiteCommand = connection.CreateCommand(cmdText).WithTransaction(transaction))
 		{
 			using SQLiteDataReader sQLiteDataReader = sQLiteCommand.ExecuteReader();
@@ -368,7 +368,7 @@ public sealed class SQLiteUserTradesLocalStorage : SQLiteStorage, IUserTradesLoc
 	{
 		foreach (Interval<DateTime> interval in intervals)
 		{
-			string cmdText = $"INSERT OR REPLACE INTO {"REQUEST"} ({"from"}, {"to"}) VALUES ({interval.From.Ticks}, {interval.To.Ticks})";
+			string cmdText = $"INSERT OR REPLACE INTO {"REQUEST"} (\"{"from"}\", \"{"to"}\") VALUES ({interval.From.Ticks}, {interval.To.Ticks})";
 			SQLiteCommand sQLiteCommand = connection.CreateCommand(cmdText).WithTransaction(transaction);
 			try
 			{

@@ -4,6 +4,7 @@ using SQLiteVolumeAnalysisLocalStorage.Extensions;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Modules.Utilities.SQLite;
 using TradingPlatform.BusinessLayer.Modules.Utilities.SQLite.Extensions;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.Storage;
 using TradingPlatform.BusinessLayer.VolumeAnalysis.Storage;
 

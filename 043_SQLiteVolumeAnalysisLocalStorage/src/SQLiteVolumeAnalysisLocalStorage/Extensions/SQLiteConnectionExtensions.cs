@@ -182,7 +182,7 @@ public static class SQLiteConnectionExtensions
         };
 
         using var r = connection
-            .CreateTable(REQUEST_TABLE_NAME, columns, null, ID_COLUMN_NAME)
+            .CreateTable(REQUEST_TABLE_NAME, columns)
             .WithTransaction(transaction);
         r.ExecuteNonQuery();
     }
@@ -207,7 +207,7 @@ public static class SQLiteConnectionExtensions
         };
 
         using var r = connection
-            .CreateTable(DESCRIPTION_TABLE_NAME, columns, null, ID_COLUMN_NAME)
+            .CreateTable(DESCRIPTION_TABLE_NAME, columns)
             .WithTransaction(transaction);
         r.ExecuteNonQuery();
     }
@@ -232,7 +232,7 @@ public static class SQLiteConnectionExtensions
         };
 
         using var r = connection
-            .CreateTable(VOLUME_TIME_DATA_TABLE_NAME, columns, null, ID_COLUMN_NAME)
+            .CreateTable(VOLUME_TIME_DATA_TABLE_NAME, columns)
             .WithTransaction(transaction);
         r.ExecuteNonQuery();
 
@@ -268,7 +268,7 @@ public static class SQLiteConnectionExtensions
         };
 
         using var r = connection
-            .CreateTable(VOLUME_PRICE_DATA_TABLE_NAME, columns, null, ID_COLUMN_NAME)
+            .CreateTable(VOLUME_PRICE_DATA_TABLE_NAME, columns)
             .WithTransaction(transaction);
         r.ExecuteNonQuery();
 
@@ -437,11 +437,11 @@ public static class SQLiteConnectionExtensions
 
         // Both bounds are inclusive, and times are compared as DateTime ticks.
         var q =
-            $"SELECT * " +
+            $"SELECT {TIME_COLUMN_NAME}, {TRADES_COLUMN_NAME}, {BUY_TRADES_COLUMN_NAME}, {SELL_TRADES_COLUMN_NAME}, {VOLUME_COLUMN_NAME}, {BUY_VOLUME_COLUMN_NAME}, {SELL_VOLUME_COLUMN_NAME}, {MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, {MIN_DELTA_COLUMN_NAME}, {MAX_DELTA_COLUMN_NAME} " +
             $"FROM {VOLUME_TIME_DATA_TABLE_NAME} " +
             $"WHERE {DESCRIPTION_ID_COLUMN_NAME} = {descriptionId} " +
             $"AND {TIME_COLUMN_NAME} >= {interval.From.Ticks} " +
-            $"AND {TIME_COLUMN_NAME} <= {interval.To.Ticks}";
+            $"AND {TIME_COLUMN_NAME} <= {interval.To.Ticks} ORDER BY {TIME_COLUMN_NAME}";
 
         using var cmd = connection.CreateCommand(q).WithTransaction(transaction);
         using var reader = cmd.ExecuteReader();
@@ -461,11 +461,11 @@ public static class SQLiteConnectionExtensions
         if (includePriceLevels)
         {
             q =
-                $"SELECT * " +
+                $"SELECT {TIME_COLUMN_NAME}, {PRICE_COLUMN_NAME}, {TRADES_COLUMN_NAME}, {BUY_TRADES_COLUMN_NAME}, {SELL_TRADES_COLUMN_NAME}, {VOLUME_COLUMN_NAME}, {BUY_VOLUME_COLUMN_NAME}, {SELL_VOLUME_COLUMN_NAME}, {MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, {MIN_DELTA_COLUMN_NAME}, {MAX_DELTA_COLUMN_NAME} " +
                 $"FROM {VOLUME_PRICE_DATA_TABLE_NAME} " +
                 $"WHERE {DESCRIPTION_ID_COLUMN_NAME} = {descriptionId} " +
                 $"AND {TIME_COLUMN_NAME} >= {interval.From.Ticks} " +
-                $"AND {TIME_COLUMN_NAME} <= {interval.To.Ticks}";
+                $"AND {TIME_COLUMN_NAME} <= {interval.To.Ticks} ORDER BY {TIME_COLUMN_NAME}";
 
             using var cmd_1 = connection.CreateCommand(q).WithTransaction(transaction);
             using var reader_1 = cmd_1.ExecuteReader();
@@ -520,8 +520,8 @@ public static class SQLiteConnectionExtensions
     {
         var q =
             $"INSERT INTO {VOLUME_TIME_DATA_TABLE_NAME} " +
-            $"({DESCRIPTION_ID_COLUMN_NAME}, {TIME_COLUMN_NAME}, {VOLUME_COLUMN_NAME}, {BUY_VOLUME_COLUMN_NAME}, {SELL_VOLUME_COLUMN_NAME}, {MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, {TRADES_COLUMN_NAME}, {BUY_TRADES_COLUMN_NAME}, {SELL_TRADES_COLUMN_NAME}, {MIN_DELTA_COLUMN_NAME}, {MAX_DELTA_COLUMN_NAME}) " +
-            $"VALUES (@{DESCRIPTION_ID_COLUMN_NAME}, @{TIME_COLUMN_NAME}, @{VOLUME_COLUMN_NAME}, @{BUY_VOLUME_COLUMN_NAME}, @{SELL_VOLUME_COLUMN_NAME}, @{MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, @{TRADES_COLUMN_NAME}, @{BUY_TRADES_COLUMN_NAME}, @{SELL_TRADES_COLUMN_NAME}, @{MIN_DELTA_COLUMN_NAME}, @{MAX_DELTA_COLUMN_NAME});";
+            $"({DESCRIPTION_ID_COLUMN_NAME}, {TIME_COLUMN_NAME}, {TRADES_COLUMN_NAME}, {BUY_TRADES_COLUMN_NAME}, {SELL_TRADES_COLUMN_NAME}, {VOLUME_COLUMN_NAME}, {BUY_VOLUME_COLUMN_NAME}, {SELL_VOLUME_COLUMN_NAME}, {MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, {MIN_DELTA_COLUMN_NAME}, {MAX_DELTA_COLUMN_NAME}) " +
+            $"VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?);";
 
         using var cmd = connection.CreateCommand(q).WithTransaction(transaction);
 
@@ -538,7 +538,7 @@ public static class SQLiteConnectionExtensions
             cmd.Parameters[0].Value = descriptionId;
             cmd.Parameters[1].Value = volumeItem.TimeLeft.Ticks;
 
-            cmd.SetParameters(volumeItem.Total, 2);
+            cmd.Bind(volumeItem.Total, 2);
 
             cmd.ExecuteNonQuery();
         }
@@ -557,8 +557,8 @@ public static class SQLiteConnectionExtensions
     {
         var q =
             $"INSERT INTO {VOLUME_PRICE_DATA_TABLE_NAME} " +
-            $"({DESCRIPTION_ID_COLUMN_NAME}, {TIME_COLUMN_NAME}, {PRICE_COLUMN_NAME}, {VOLUME_COLUMN_NAME}, {BUY_VOLUME_COLUMN_NAME}, {SELL_VOLUME_COLUMN_NAME}, {MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, {TRADES_COLUMN_NAME}, {BUY_TRADES_COLUMN_NAME}, {SELL_TRADES_COLUMN_NAME}, {MIN_DELTA_COLUMN_NAME}, {MAX_DELTA_COLUMN_NAME}) " +
-            $"VALUES (@{DESCRIPTION_ID_COLUMN_NAME}, @{TIME_COLUMN_NAME}, @{PRICE_COLUMN_NAME}, @{VOLUME_COLUMN_NAME}, @{BUY_VOLUME_COLUMN_NAME}, @{SELL_VOLUME_COLUMN_NAME}, @{MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, @{TRADES_COLUMN_NAME}, @{BUY_TRADES_COLUMN_NAME}, @{SELL_TRADES_COLUMN_NAME}, @{MIN_DELTA_COLUMN_NAME}, @{MAX_DELTA_COLUMN_NAME});";
+            $"({DESCRIPTION_ID_COLUMN_NAME}, {TIME_COLUMN_NAME}, {PRICE_COLUMN_NAME}, {TRADES_COLUMN_NAME}, {BUY_TRADES_COLUMN_NAME}, {SELL_TRADES_COLUMN_NAME}, {VOLUME_COLUMN_NAME}, {BUY_VOLUME_COLUMN_NAME}, {SELL_VOLUME_COLUMN_NAME}, {MAX_ONE_TRADE_VOLUME_COLUMN_NAME}, {MIN_DELTA_COLUMN_NAME}, {MAX_DELTA_COLUMN_NAME}) " +
+            $"VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?);";
 
         using var cmd = connection.CreateCommand(q).WithTransaction(transaction);
 
@@ -576,7 +576,7 @@ public static class SQLiteConnectionExtensions
             cmd.Parameters[1].Value = volumeItem.TimeLeft.Ticks;
             cmd.Parameters[2].Value = priceLevelItem.Key;
 
-            cmd.SetParameters(priceLevelItem.Value, 3);
+            cmd.Bind(priceLevelItem.Value, 3);
 
             cmd.ExecuteNonQuery();
         }
