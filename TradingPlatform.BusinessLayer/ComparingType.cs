@@ -23,4 +23,5 @@ public enum ComparingType
     Boolean = Bool,
     Money = Double,
     Number = Double,
+    DateTimeAccurate = 101,
 }

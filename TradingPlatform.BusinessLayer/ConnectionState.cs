@@ -18,4 +18,5 @@ public enum ConnectionState
     Success = Connected,
     Cancelled = 8,
     Error,
+    ConnectionOpen = Connected,
 }

@@ -9,4 +9,6 @@ public enum DeltaCalculationType
     Volume = 100,
     /// <summary>Delta from the price of the underlying asset.</summary>
     UnderlyingAssetPrice,
+    Percents,
+    NoDelta,
 }

@@ -8,4 +8,7 @@ public interface IHistoryItem
     DateTime TimeLeft { get; }
     DateTime TimeRight { get; }
     double this[PriceType priceType] { get; }
+
+    /// <summary>The item's volume analysis, where one was calculated for it.</summary>
+    VolumeAnalysisData VolumeAnalysisData => null;
 }

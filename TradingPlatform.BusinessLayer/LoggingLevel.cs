@@ -19,4 +19,5 @@ public enum LoggingLevel
     DataLatency,
     Application,
     TimeStamp,
+    High,
 }

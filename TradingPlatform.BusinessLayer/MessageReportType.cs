@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A kind of report a vendor generates.</summary>
-public class MessageReportType
+public partial class MessageReportType
 {
 }

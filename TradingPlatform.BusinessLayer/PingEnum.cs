@@ -11,4 +11,5 @@ public enum PingEnum
     OutOfService = 100,
     /// <summary>The vendor could not measure the ping.</summary>
     UnableToMeasurePing,
+    NoReply,
 }

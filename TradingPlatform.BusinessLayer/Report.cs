@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A report a vendor generated.</summary>
-public class Report
+public partial class Report
 {
 }

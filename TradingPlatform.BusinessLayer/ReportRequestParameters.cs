@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A request for one report of a vendor.</summary>
-public class ReportRequestParameters
+public partial class ReportRequestParameters
 {
 }

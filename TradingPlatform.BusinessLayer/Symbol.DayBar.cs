@@ -43,6 +43,10 @@ public partial class Symbol
         Take(dayBar.AskSize, v => this.AskSize = v);
         Take(dayBar.Last, v => this.Last = v);
         Take(dayBar.LastSize, v => this.LastSize = v);
+        if (dayBar.Ticks > 0)
+            this.Ticks = dayBar.Ticks;
+        if (dayBar.Trades > 0)
+            this.Trades = dayBar.Trades;
         this.LastQuoteTime = dayBar.Time;
         this.newDayBar?.Invoke(this, dayBar);
     }

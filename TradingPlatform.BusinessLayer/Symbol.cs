@@ -129,6 +129,7 @@ public partial class Symbol
                 this.newMark?.Invoke(this, m);
                 break;
             case DOMQuote dom:
+                this.DepthOfMarket.Update(dom);
                 this.newLevel2?.Invoke(this, null, dom);
                 break;
             case Level2Quote level2:

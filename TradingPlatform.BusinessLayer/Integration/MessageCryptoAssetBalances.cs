@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>The balance of one asset on a crypto account.</summary>
-public class MessageCryptoAssetBalances : Message
+public partial class MessageCryptoAssetBalances : Message
 {
     public string AccountId { get; set; }
     public string AssetId { get; set; }

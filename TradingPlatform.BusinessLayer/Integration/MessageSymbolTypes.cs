@@ -3,5 +3,5 @@ namespace TradingPlatform.BusinessLayer.Integration;
 /// <summary>The kinds of instruments a vendor offers.</summary>
 public partial class MessageSymbolTypes : Message
 {
-    public List<SymbolType> SymbolTypes { get; set; } = new();
+    public IList<SymbolType> SymbolTypes { get; set; } = new List<SymbolType>();
 }

@@ -5,6 +5,6 @@ namespace TradingPlatform.BusinessLayer.Utils;
 public static class DoubleFormatExtensions
 {
     /// <summary>The value with that many decimal places, with or without thousands separators.</summary>
-    public static string Format(this double value, int precision, bool withThousandsSeparator)
+    public static string Format(this double value, int precision, bool withThousandsSeparator = false)
         => value.ToString((withThousandsSeparator ? "N" : "F") + Math.Max(0, precision), CultureInfo.InvariantCulture);
 }

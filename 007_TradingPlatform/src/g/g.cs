@@ -1381,6 +1381,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     UntilPluginClose,
     Visibility,
     WINDOW_AT_SAME_LOCATION,
+    OneInstancePerLayout,
   }
 
   public enum ContextMenuType

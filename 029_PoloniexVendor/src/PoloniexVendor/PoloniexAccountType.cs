@@ -14,5 +14,6 @@ namespace PoloniexVendor
         Spot = 0, // Registered customers may also transfer funds to and from their Exchange and Margin accounts.
         Margin = 1, // For trading on margin. Leverage applies to all balances in the margin account
         Lending = 2, // The lending account does not trade but allows you to earn interest on your funds
+        Exchange = Spot,
     }
 }

@@ -560,7 +560,7 @@ namespace PoloniexVendor
                 foreach (var level in levels)
                 {
                     // Any side other than Sell, including None, is treated as a bid.
-                    var quotePriceType = type != PoloniexOrderSide.Sell ? QuotePriceType.Bid : QuotePriceType.Ask;
+                    var quotePriceType = type != PoloniexOrderSide.Sell && type != PoloniexOrderSide.Ask ? QuotePriceType.Bid : QuotePriceType.Ask;
 
                     var price = level.Key;
                     var size = level.Value;

@@ -312,7 +312,7 @@ namespace PoloniexVendor
         /// </summary>
         public override void OnConnected(CancellationToken token)
         {
-            var serverOffset = Core.Instance.TimeUtils.ServerTimeOffset;
+            var serverOffset = Core.Instance.TimeUtils.ServerTimeOffset.TotalMilliseconds;
             // Warns when the local clock differs from the server by more than 2 minutes (120000
             // ms). A positive offset is reported as "faster".
             if (Math.Abs(serverOffset) > TimeSpan.FromMinutes(2).TotalMilliseconds)

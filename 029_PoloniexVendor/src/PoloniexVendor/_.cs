@@ -44,7 +44,8 @@ namespace PoloniexVendor
         PartiallyCanceled,
         Canceled,
         Rejected,
-        Expired
+        Expired,
+        Active = Open
     }
 
     /// <summary>
@@ -60,6 +61,7 @@ namespace PoloniexVendor
         Trades = 4
     }
 
+#if POLONIEX_WALLET_ACCOUNT_TYPE // the public PoloniexAccountType (PoloniexAccountType.cs) is the one built
     [JsonConverter(typeof(StringEnumConverter))]
     internal enum PoloniexAccountType
     {
@@ -70,6 +72,7 @@ namespace PoloniexVendor
         [EnumMember(Value="marginTrade")]
         MarginTrade
     }
+#endif
 
     internal enum PoloniexTimeInForce
     {
@@ -111,6 +114,13 @@ namespace PoloniexVendor
     internal enum PoloniexOrderType
     {
         Limit,
-        Market
+        Market,
+        ExchangeBUY,
+        ExchangeSELL,
+        BuyMargin,
+        SellMargin,
+        ModifyOrder,
+        CancelOrder,
+        ClosePosition
     }
 }

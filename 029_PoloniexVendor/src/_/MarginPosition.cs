@@ -62,7 +62,7 @@ namespace 낷
         {
             get
             {
-                return 낷냹.냫냲;
+                return PoloniexVendor.PoloniexAccountType.Margin;
             }
         }
 

@@ -65,9 +65,9 @@ namespace 낷
             get
             {
                 if (!Margin)
-                    return 낷냹.냫낧;
+                    return PoloniexVendor.PoloniexAccountType.Spot;
                 else
-                    return 낷냹.냫냲;
+                    return PoloniexVendor.PoloniexAccountType.Margin;
             }
         }
 
@@ -77,7 +77,7 @@ namespace 낷
         public Order()
         {
             // default value
-            Status = 낷낛.냫내;
+            Status = PoloniexVendor.PoloniexOrderStatus.Open;
         }
         /// <summary>
         /// Compares id, date, side, price and amount only. StartingAmount, Margin and Status are

@@ -67,7 +67,7 @@ namespace 낙
                 Directory.CreateDirectory(y);
                 // A file is left out only when includeAllFiles is false, its name matches and its
                 // full path contains the fragment; any one failing check keeps it.
-                FilesHelper.CopyFolder(FilesHelper.PathSettingsFolder, y, null, file => includeAllFiles || file.Name != bt.넌냗() || !file.FullName.Contains(bt.냎냆()), copyFilesInSubfolders: true);
+                FilesHelper.CopyFolder(FilesHelper.PathSettingsFolder, y, null, file => includeAllFiles || file.Name != bt.넌냗() || !file.FullName.Contains(bt.냎냆()), recursive: true);
                 ZipFile.CreateFromDirectory(y, path);
             }
             catch (Exception e2)

@@ -104,7 +104,12 @@ public class SyncSocketStream<T> : IStream where T : PacketSeparator, new()
                     break;
 
                 foreach (var packet in this.separator.Append(buffer, read))
+                {
+                    // An accepted socket starts reading before its owner wires DataReceived: a packet that comes
+                    // first waits for the handler (up to 5 s) instead of being lost.
+                    SpinWait.SpinUntil(() => this.DataReceived != null, 5000);
                     this.DataReceived?.Invoke(this, new StreamEventArgs(this.State, packet));
+                }
             }
         }
         catch (Exception)

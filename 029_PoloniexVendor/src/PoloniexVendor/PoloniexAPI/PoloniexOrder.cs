@@ -5,7 +5,7 @@ namespace PoloniexVendor.PoloniexAPI
     /// <summary>
     /// A request to place an order. OrderId links a later change to an order that already exists.
     /// </summary>
-    class PoloniexOrder
+    class PoloniexOrderRequest
     {
         string symbol;
         public string Symbol
@@ -88,7 +88,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// <summary>
         /// OrderType is a public field, not a property, unlike the other members of this class.
         /// </summary>
-        public PoloniexOrderType OrderType;
+        public PoloniexOrderType PoloniexOrderType;
     }
 
     /// <summary>

@@ -1,7 +1,7 @@
 namespace PoloniexVendor.PoloniexAPI
 {
     using Newtonsoft.Json;
-    using PoloniexVendor.PoloniexAPI.Models;
+    using global::PoloniexVendor.PoloniexAPI.Models;
 
     /// <summary>
     /// A fill of the user's own order. The account it belongs to is derived from Category.

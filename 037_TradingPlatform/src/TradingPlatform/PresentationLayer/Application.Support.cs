@@ -103,7 +103,7 @@ namespace TradingPlatform.PresentationLayer
                     }
 
 
-                    var demoWorkspace = this.windowsFormsManager.AddWorkSpace(connectedAccountName, false, WorkspaceState.NotInitialized);
+                    var demoWorkspace = this.windowsFormsManager.AddWorkspace(connectedAccountName, false, WorkspaceState.NotInitialized);
                     demoWorkspace.Load(demoWorkspacePath, true, true);
                     ActiveWorkspace = demoWorkspace;
 
@@ -112,7 +112,7 @@ namespace TradingPlatform.PresentationLayer
                     var oldWorkspace = this.windowsFormsManager.Workspaces.FirstOrDefault(w => w != demoWorkspace);
                     if (oldWorkspace != null)
                     {
-                        this.windowsFormsManager.RemoveWorkspaceAndSwitchToOther(oldWorkspace.Id);
+                        this.windowsFormsManager.RemoveWorkspace(oldWorkspace.Id);
                     }
                 }
             }

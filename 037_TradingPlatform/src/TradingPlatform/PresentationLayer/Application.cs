@@ -16,7 +16,9 @@ using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom;
+#if AREA_RTD
 using TradingPlatform.RTD;
+#endif
 using Point = System.Drawing.Point;
 
 namespace TradingPlatform.PresentationLayer
@@ -45,7 +47,7 @@ namespace TradingPlatform.PresentationLayer
 
         private readonly PluginsManager pluginsManager;
         private readonly SettingsManager settingsManager;
-        private readonly SoundManager soundManager;
+        private readonly SoundsManager soundManager;
         private readonly UpdatesManager updatesManager;
         private readonly CommandsProcessor commandsProcessor;
 
@@ -60,7 +62,7 @@ namespace TradingPlatform.PresentationLayer
         public List<BusinessLayer.TimeZone> FavoriteTimeZones = new List<BusinessLayer.TimeZone>();
 
         private IEnvironment environment;
-        private readonly WindowsFormsManager windowsFormsManager;
+        private readonly WorkspacesManager windowsFormsManager;
         private TemplatesManager templatesManager;
         private IndicatorsTemplatesManager indicatorsTemplatesManager;
 
@@ -85,12 +87,14 @@ namespace TradingPlatform.PresentationLayer
 
         private VsConnectionManager vsConnectionManager;
 
+#if AREA_RTD
         public RTDConnectionManager RDPConnectionManager { get; private set; }
+#endif
         /// <summary>
         /// Counts 500 ms ticks since the last auto-save; reset to zero after each save.
         /// </summary>
         private int saveSettingTact;
-        private ActivityWatcher activityWatcher;
+        private ApplicationLocker activityWatcher;
 
         private bool forceAutorization;
 
@@ -211,7 +215,7 @@ namespace TradingPlatform.PresentationLayer
         /// Provides access to application settings management
         /// </summary>
         ISettingsProvider IApplication.Settings => SettingsManager;
-        internal SoundManager SoundManager => this.soundManager;
+        internal SoundsManager SoundManager => this.soundManager;
         public UpdatesManager UpdatesManager => this.updatesManager;
 
         public CommandsProcessor CommandsProcessor => this.commandsProcessor;
@@ -264,7 +268,7 @@ namespace TradingPlatform.PresentationLayer
         /// <summary>
         /// Plugin screens collection
         /// </summary>
-        public IPlugin[] Screens => this.windowsFormsManager.Screens.ToArray();
+        public IPlugin[] Screens => this.windowsFormsManager.permanentPluginsCollection.ToArray();
 
         /// <summary>
         /// Provides access to application environment
@@ -287,7 +291,7 @@ namespace TradingPlatform.PresentationLayer
         /// <summary>
         /// WindowsFormsManager
         /// </summary>
-        internal WindowsFormsManager WindowsManager => this.windowsFormsManager;
+        internal WorkspacesManager WindowsManager => this.windowsFormsManager;
 
         /// <summary>
         /// Gets current <see cref="TemplatesManager"/>
@@ -318,7 +322,7 @@ namespace TradingPlatform.PresentationLayer
                 {
                     // Without the OTP licence rule the OTP settings plugin is hidden; a failing
                     // licence lookup is only logged and leaves it listed.
-                    if (Core.Instance.Licences.GetLicenceRuleItem(LicenceRule.OtpAccountAuthentification) == null)
+                    if (Core.Instance.Licences.GetLicenceRuleItem(LicenceTypeRule.OtpAccountAuthentification) == null)
                     {
                         result.RemoveAll(p => p.Name == Constants.OtpSettingsPluginName);
                     }
@@ -349,7 +353,7 @@ namespace TradingPlatform.PresentationLayer
                     return;
                 }
 
-                this.windowsFormsManager.SetPluginInTaskBarState(ControlCenter,
+                this.windowsFormsManager.SetPluginAsTaskBar(ControlCenter,
                     this.fixedControlCenter ? PluginInTaskBarState.Pinned : PluginInTaskBarState.Default);
             }
         }
@@ -442,7 +446,7 @@ namespace TradingPlatform.PresentationLayer
             alertsManager.Initialize();
 
             //Создание необходимых вещей для плагинов
-            pluginsManager.Initialize();
+            pluginsManager.LoadPlugins();
             windowsFormsManager.Initialize();
 
             this.TemplatesManager.Initialize();
@@ -454,7 +458,7 @@ namespace TradingPlatform.PresentationLayer
             // initialized after it.
             soundManager.Initialize(this.windowsFormsManager.IPlaySound);
 
-            Environment = new ApplicationEnvironment(this.windowsFormsManager.InstanceManager);
+            Environment = new ApplicationEnvironment(this.windowsFormsManager.nativeWindowFactory);
 
             Core.Instance.BrowserFactory = windowsFormsManager;
             Core.Instance.OAuthBrowserCreator = this;
@@ -466,7 +470,7 @@ namespace TradingPlatform.PresentationLayer
             // The device id from the instance manager is set as the encryptor's overlay hash
             // before settings load, so settings are handled with that value in place.
             var currentSystemUserName =
-                this.windowsFormsManager.InstanceManager.GetDeviceId();
+                this.windowsFormsManager.nativeWindowFactory.GetDeviceId();
             typeof(Platform.Utils.Encryptor).GetProperty("OverlayHash").SetValue(null, currentSystemUserName);
 
             //Settings
@@ -487,7 +491,7 @@ namespace TradingPlatform.PresentationLayer
             Core.Instance.Strategies.OnSettingsLoaded();
 
             //Updates
-            this.updatesManager.Initialize();
+            this.updatesManager.Init();
             this.updatesManager.StateChanged += UpdatesManagerStateChanged;
             commandsProcessor.Initialize();
 
@@ -548,7 +552,7 @@ namespace TradingPlatform.PresentationLayer
                 }
             }
 
-            activityWatcher = new ActivityWatcher();
+            activityWatcher = new ApplicationLocker();
 
             Core.Instance.OnAlert += OnApplicationAlert;
             Core.Instance.OnRequestOTP += OnOnRequestOTP;
@@ -686,7 +690,7 @@ namespace TradingPlatform.PresentationLayer
                 return false;
             }
         }
-        private void OnLicenceCheckError(string messageCode, string messageContent)
+        private void OnLicenceCheckError(LicenceType messageCode, string messageContent)
         {
             // Shown on a separate task so the licence manager's event is not blocked by the
             // message.
@@ -694,15 +698,15 @@ namespace TradingPlatform.PresentationLayer
             { SystemMessages.Show(Instance, messageCode, messageContent); });
         }
 
-        private void LicencesOnStateChanged(object sender, LicenseManagerEventArgs e)
+        private void LicencesOnStateChanged(LicencesManager sender)
         {
             // Items that have started, have not ended, and end within 3 days; e.g. an end date 2
             // days away is reported, 4 days away is not.
             var warningPeriod = TimeSpan.FromDays(3);
             var expiringItems = Core.Instance.Licences.AllLicenceItems
                 .Where(i => i.StartDate < Core.Instance.TimeUtils.DateTimeUtcNow)
-                .Where(i => i.EndDate > Core.Instance.TimeUtils.DateTimeUtcNow)
-                .Where(i => i.EndDate - Core.Instance.TimeUtils.DateTimeUtcNow < warningPeriod)
+                .Where(i => i.ExpirationDate > Core.Instance.TimeUtils.DateTimeUtcNow)
+                .Where(i => i.ExpirationDate - Core.Instance.TimeUtils.DateTimeUtcNow < warningPeriod)
                 .ToArray();
 
             if (!expiringItems.Any())
@@ -710,10 +714,10 @@ namespace TradingPlatform.PresentationLayer
                 return;
             }
 
-            Core.Instance.PushDealTicket(new Alerts.AlertLicenceExpiring(expiringItems));
+            Core.Instance.PushDealTicket(new LicenceRestrictionDealTicket(expiringItems));
         }
 
-        private void OnApplicationStateChanged(object sender, LicenseManagerEventArgs e)
+        private void OnApplicationStateChanged(LicencesManager sender)
         {
             Task.Factory.StartNew(() =>
             {
@@ -742,7 +746,7 @@ namespace TradingPlatform.PresentationLayer
                     {
                         // The message box appears only if local orders exist on the failed
                         // connection; the error alert is pushed in every case.
-                        if (Core.Instance.LocalOrders.Any(n => n.ConnectionId == connection.Id))
+                        if (Core.Instance.LocalOrders.Any(n => n.Account?.ConnectionId == connection.Id))
                         {
                             var parameters = new MessageBoxParameters()
                             {
@@ -751,7 +755,7 @@ namespace TradingPlatform.PresentationLayer
                             };
                             this.Notifications.ShowMessageBox(parameters);
                         }
-                        Core.Instance.PushDealTicket(new Alerts.AlertConnectionError(connection));
+                        Core.Instance.PushDealTicket(new ConnectionErrorDealTicket(connection));
                         break;
                     }
             }
@@ -910,7 +914,7 @@ namespace TradingPlatform.PresentationLayer
         {
             try
             {
-                this.windowsFormsManager.InitializeInstancesOnStartUp();
+                this.windowsFormsManager.SyncWorkspacesWithFilesystem();
             }
             catch (Exception ex)
             {
@@ -940,7 +944,7 @@ namespace TradingPlatform.PresentationLayer
             Workspace wrToAdd = null,
             IPlugin owner = null)
         {
-            return this.windowsFormsManager.CreatePlugin(pluginName, populateArgs, pluginReadyToUseCallback, CreatePluginInitialInfo, wrToAdd, owner);
+            return this.windowsFormsManager.Add(pluginName, populateArgs, pluginReadyToUseCallback, CreatePluginInitialInfo, wrToAdd, owner);
         }
 
         /// <summary>
@@ -1001,7 +1005,9 @@ namespace TradingPlatform.PresentationLayer
                 vsConnectionManager.Dispose();
                 vsConnectionManager = null;
             }
+#if AREA_RTD
             RDPConnectionManager.Dispose();
+#endif
             Core.Instance.Dispose();
         }
 
@@ -1030,7 +1036,7 @@ namespace TradingPlatform.PresentationLayer
             if (!closeWithoutSave)
             {
                 this.settingsManager.SaveSettings();
-                this.windowsFormsManager.Save();
+                this.windowsFormsManager.SaveWorkspaces();
                 // save the current state of all strategies on advanced calculation or emulator
                 Core.Instance.Strategies.SaveStrategies();
             }
@@ -1047,11 +1053,11 @@ namespace TradingPlatform.PresentationLayer
             // An empty or null name lets the windows manager choose the default name.
             if (string.IsNullOrEmpty(Name))
             {
-                this.windowsFormsManager.AddWorkSpace(true, WorkspaceState.Initialized);
+                this.windowsFormsManager.AddWorkspace(true, WorkspaceState.Initialized);
             }
             else
             {
-                this.windowsFormsManager.AddWorkSpace(Name, true, WorkspaceState.Initialized);
+                this.windowsFormsManager.AddWorkspace(Name, true, WorkspaceState.Initialized);
             }
         }
 
@@ -1068,11 +1074,9 @@ namespace TradingPlatform.PresentationLayer
             string newWorkspacePath = System.IO.Path.Combine(FilesHelper.PathWorkspacesFolder, Name);
             System.IO.File.Copy(baseWorkspacePath, newWorkspacePath);
 
-            Workspace newWorkspace = this.windowsFormsManager.AddWorkSpace(Name, false, WorkspaceState.NotInitialized);
+            Workspace newWorkspace = this.windowsFormsManager.AddWorkspace(Name, false, WorkspaceState.NotInitialized);
             // Loaded with its connections and without the licence prompt, then made active.
-            newWorkspace.Load(workspacePath: newWorkspacePath,
-                              loadWithConnection: true,
-                              needShowLicence: false);
+            newWorkspace.Load(newWorkspacePath);
             newWorkspace.Name = Name;
             ActiveWorkspace = newWorkspace;
             return newWorkspace;
@@ -1084,7 +1088,7 @@ namespace TradingPlatform.PresentationLayer
         /// <param name="id"></param>
         public void RemoveWorkspace(string id)
         {
-            WindowsManager.RemoveWorkspaceAndSwitchToOther(id);
+            WindowsManager.RemoveWorkspace(id);
         }
 
         /// <summary>
@@ -1128,7 +1132,7 @@ namespace TradingPlatform.PresentationLayer
 
                         if (needCheckLicence)
                         {
-                            Core.Instance.PushDealTicket(new Alerts.AlertDownloadUpdates(this.updatesManager.LatestAvailableVersion));
+                            Core.Instance.PushDealTicket(new NewVersionDealTicket(this.updatesManager.LatestAvailableVersion));
                         }
 
                         if (this.SettingsManager.UseAutoUpdate)
@@ -1249,7 +1253,8 @@ namespace TradingPlatform.PresentationLayer
 
         internal void RestartActivityWatcher()
         {
-            activityWatcher.Restart();
+            activityWatcher.Dispose();
+            activityWatcher = new ApplicationLocker();
         }
         #endregion
         #region private

@@ -33,8 +33,8 @@ namespace TradingPlatform.PresentationLayer
 
         public void Initialize()
         {
-            openFileDialogNative = Application.Instance.WindowsManager.WindowsRenderer.CreateNativeOpenFileDialog();
-            saveFileDialogNative = Application.Instance.WindowsManager.WindowsRenderer.CreateNativeSaveFileDialog();
+            openFileDialogNative = Application.Instance.WindowsManager.nativeWindowFactory.CreateNativeOpenFileDialog();
+            saveFileDialogNative = Application.Instance.WindowsManager.nativeWindowFactory.CreateNativeSaveFileDialog();
         }
         public void ProcessApplicationCommand(ApplicationCommand command)
         {
@@ -141,11 +141,11 @@ namespace TradingPlatform.PresentationLayer
                         ProcessApplicationCommandGetSettingsFromIndicatorsTemplate(command as ApplicationCommandGetSettingsFromIndicatorsTemplate);
                         break;
 
-                    case ApplicationCommandType.GetTemplatesForPlugin:
+                    case ApplicationCommandType.GetAllowedTemplates:
                         ProcessApplicationCommandGetTemplatesForPlugin(command as ApplicationCommandGetTemplatesForPlugin);
                         break;
 
-                    case ApplicationCommandType.GetAllowedIndicatorsTemplates:
+                    case ApplicationCommandType.GetIndicatorsTemplates:
                         ProcessApplicationCommandGetAllowedIndicatorsTemplates(command as ApplicationCommandGetAllowedIndicatorsTemplates);
                         break;
 
@@ -189,7 +189,7 @@ namespace TradingPlatform.PresentationLayer
                         ProcessApplicationCommandMakeScreenshot(command as ApplicationCommandMakeScreenshot);
                         break;
 
-                    case ApplicationCommandType.GetTemeplates:
+                    case ApplicationCommandType.GetTemplates:
                         ProcessApplicationCommandGetTemeplates(command as ApplicationCommandGetTemeplates);
                         break;
 
@@ -253,7 +253,7 @@ namespace TradingPlatform.PresentationLayer
             // no notification is shown.
             _ = Application.Instance.Dispatcher.InvokeAsync(() =>
             {
-                (Application.Instance.WindowsManager.WindowsRenderer as IMakeScreenshot)
+                (Application.Instance.WindowsManager.nativeWindowFactory as IMakeScreenshot)
                     .SaveScreentshotToClipboard(e.Window);
                 Application.Instance.Notifications.ShowNotification(strings.copied, strings.screen_copied, LoggingLevel.System);
                 return true;
@@ -261,7 +261,7 @@ namespace TradingPlatform.PresentationLayer
         }
         private void ProcessApplicationCommandCorrectPosition(ApplicationCommandCorrectPosition e)
         {
-            BusinessLayer.TaskManager.TaskManager.Instance.CorrectTaskWindowPosition(e.Plugin);
+            Application.Instance.WindowsManager.DragWindowToActiveScreenIfNeed(e.Plugin);
         }
         private void ProcessApplicationCommandExitApplication(ApplicationCommandExitApplication e)
         {
@@ -336,7 +336,7 @@ namespace TradingPlatform.PresentationLayer
             // built from that path and has its theme refreshed. Either way the saving timer is
             // started afterwards.
             if (string.IsNullOrEmpty(e.BaseWorkspacePath))
-                _ = Application.Instance.AddWorkspace(e.Name);
+                Application.Instance.AddWorkspace(e.Name);
             else
                 Application.Instance.AddWorkspace(e.BaseWorkspacePath, e.Name)?.OnThemeChanged();
             Application.Instance.RunSavingTimer();
@@ -373,7 +373,7 @@ namespace TradingPlatform.PresentationLayer
                         Application.Instance.ActiveWorkspace.Locked ? strings.already_locked : strings.already_unlocked);
                 else
                     _ = Application.Instance.CreatePlugin(
-                        nameof(MessageBoxServiceLayer),
+                        "MessageBoxServiceLayer",
                         new MessageBoxParameters()
                         {
                             Message = string.Format(loc._("message_box_workspace_delete_conformation_text"), workspace.Name),
@@ -408,11 +408,11 @@ namespace TradingPlatform.PresentationLayer
                           // is created or activated.
                           if (string.IsNullOrEmpty(newPage))
                               return;
-                          var workspace = Application.Instance.WindowsManager.CreateWorkspace(e.Name, false, WorkspaceState.NotInitialized);
+                          var workspace = Application.Instance.WindowsManager.AddWorkspace(e.Name, false, WorkspaceState.NotInitialized);
                           // NeedReinitializeID is set before Load so the copy loaded from the new
                           // file gets its own IDs, not those of the source workspace.
                           workspace.NeedReinitializeID = true;
-                          workspace.Load(newPage, loadPlugins: true, isCreatedBySaveAs: true);
+                          workspace.Load(newPage);
                           workspace?.OnThemeChanged();
                           Application.Instance.ActiveWorkspace = workspace;
                           Application.Instance.RunSavingTimer();
@@ -435,7 +435,7 @@ namespace TradingPlatform.PresentationLayer
             };
             _ = Application.Instance.Dispatcher.InvokeAsync(() =>
               {
-                  _ = Application.Instance.CreatePlugin(nameof(RenameServiceLayer), new PluginParameters(
+                  _ = Application.Instance.CreatePlugin("RenameServiceLayer", new PluginParameters(
                                      BusinessLayer.Utils.Const.DEFAULT_PARAMETER, renamable).
                                      Add(BusinessLayer.Utils.Const.CONFIRM_CALLBACK, callback));
                   return false;
@@ -487,7 +487,7 @@ namespace TradingPlatform.PresentationLayer
             // Locking is refused until a PIN is set. An empty PIN counts as not set.
             if (string.IsNullOrEmpty(Application.Instance.SettingsManager.ApplicationLockPIN))
             {
-                _ = Application.Instance.ShowMessageBox(new MessageBoxParameters()
+                Application.Instance.ShowMessageBox(new MessageBoxParameters()
                 {
                     Message = BusinessLayer.loc._("you_need_to_set_application_loc_pin", null, BusinessLayer.loc.key("already_locked")),
                     Buttons = MessageBoxButton.OK
@@ -509,7 +509,7 @@ namespace TradingPlatform.PresentationLayer
             }
             ProcessApplicationCommandOpenPlugin(new ApplicationCommandOpenPlugin
             {
-                Name = nameof(RenameServiceLayer),
+                Name = "RenameServiceLayer",
                 Parameters = new PluginParameters(Const.DEFAULT_PARAMETER, Application.Instance.ActiveWorkspace)
             });
         }
@@ -517,7 +517,7 @@ namespace TradingPlatform.PresentationLayer
         {
             if (e is null)
                 return;
-            Application.Instance.WindowsManager.WindowsRenderer.SetParent(e.Plugin, e.Parent);
+            Application.Instance.WindowsManager.nativeWindowFactory.SetParent(e.Plugin, e.Parent);
             // ChildMode and ParentPlugin are kept matching the parent given to the renderer. A
             // null parent detaches the plugin.
             if (e.Parent is null)
@@ -535,7 +535,7 @@ namespace TradingPlatform.PresentationLayer
         {
             if (e is null)
                 return;
-            Application.Instance.WindowsManager.WindowsRenderer.SetFullScreenMode(e.Plugin, e.Fullscreen);
+            Application.Instance.WindowsManager.nativeWindowFactory.SetFullScreenMode(e.Plugin, e.Fullscreen);
         }
 
         private void ProcessApplicationCommandGetPluginByID(ApplicationCommandGetPluginByID e)
@@ -621,7 +621,7 @@ namespace TradingPlatform.PresentationLayer
             // created.
             if (e.Parameters?.GetParam(BusinessLayer.Utils.Const.INITIAL_PARAMETER) is TemplateInfo template)
             {
-                Application.Instance.Dispatcher.InvokeAsync(() => { Application.Instance.TemplatesManager.ApplyTemplate(template); return false; });
+                Application.Instance.Dispatcher.InvokeAsync(() => { Application.Instance.TemplatesManager.Default(template); return false; });
                 return;
             }
             // A marker matching a plugin of the same name makes that window take focus instead of
@@ -672,7 +672,7 @@ namespace TradingPlatform.PresentationLayer
                 return;
             if (e.Parameters?.GetParam(Const.CURRENT_WORKSPACE_SIZE) is not Size workspaceSize)
                 return;
-            Application.Instance.WindowsManager.WindowsRenderer.DisplayComboBox(instruments, location, workspaceSize, () =>
+            Application.Instance.WindowsManager.nativeWindowFactory.DisplayComboBox(instruments, location, workspaceSize, () =>
             {
                 // The callback is invoked with null when the combo box reports back.
                 e.CommandCallback.Invoke(null);
@@ -684,7 +684,7 @@ namespace TradingPlatform.PresentationLayer
                 return;
             // Extra separators are removed from the menu items before the menu is shown.
             NativeContextMenu.CheckExcessSeparator(menu.Items);
-            Application.Instance.WindowsManager.WindowsRenderer.DisplayContextMenu(menu);
+            Application.Instance.WindowsManager.nativeWindowFactory.DisplayContextMenu(menu);
         }
 
         private void ProcessApplicationCommandSelectPlugins(ApplicationCommandSelectPlugins e)
@@ -705,7 +705,7 @@ namespace TradingPlatform.PresentationLayer
                 if (Application.Instance.WindowsManager.ActiveWorkspace.Plugins[i].PluginInfo.WindowParameters.BindingBehaviour
                     == BindingBehaviour.Show && !Application.Instance.WindowsManager.ActiveWorkspace.Plugins[i].ChildMode)
                     plugins.Add(Application.Instance.WindowsManager.ActiveWorkspace.Plugins[i]);
-            var menu = Application.Instance.WindowsManager.WindowsRenderer.SelectPlugins(plugins, e.Initiator);
+            var menu = Application.Instance.WindowsManager.nativeWindowFactory.SelectPlugins(plugins, e.Initiator);
             if (menu != null && menu.Count > 0)
             {
                 // The Y of -3000 places the selection window far above any normal screen, so it
@@ -713,7 +713,7 @@ namespace TradingPlatform.PresentationLayer
                 CreatePluginInitialInfo info = new() { Bounds = new Rectangle(100, -3000, 100, 100) };
                 ProcessApplicationCommandOpenPlugin(new ApplicationCommandOpenPlugin
                 {
-                    Name = nameof(SelectServiceLayer),
+                    Name = "SelectServiceLayer",
                     CreatePluginInitialInfo = info,
                     Parameters = new PluginParameters(Const.DEFAULT_PARAMETER, menu)
                 });
@@ -746,15 +746,15 @@ namespace TradingPlatform.PresentationLayer
 
         private void ProcessApplicationCommandGetSettingsFromTemplate(ApplicationCommandGetSettingsFromTemplate e)
         {
-            e?.Callback(Application.Instance.TemplatesManager.GetSettings(e.TemplateName, e.PluginName));
+            e?.Callback(Application.Instance.TemplatesManager.GetSettingTemplate(e.TemplateName, e.PluginName));
         }
         private void ProcessApplicationCommandGetSettingsFromIndicatorsTemplate(ApplicationCommandGetSettingsFromIndicatorsTemplate e)
         {
-            e?.Callback(Application.Instance.IndicatorsTemplatesManager.GetSettings(e.TemplateName));
+            e?.Callback(Application.Instance.IndicatorsTemplatesManager.ReadTemplate(e.TemplateName));
         }
         private void ProcessApplicationCommandGetTemplatesForPlugin(ApplicationCommandGetTemplatesForPlugin e)
         {
-            e?.Callback(Application.Instance.TemplatesManager.GetTemplates(e.PluginName));
+            e?.Callback(Application.Instance.TemplatesManager.GetTemplatesForPlugin(e.PluginName));
         }
         private void ProcessApplicationCommandGetAllowedIndicatorsTemplates(ApplicationCommandGetAllowedIndicatorsTemplates e)
         {
@@ -779,16 +779,16 @@ namespace TradingPlatform.PresentationLayer
         }
         private void ProcessApplicationCommandSaveTemplate(ApplicationCommandSaveTemplate e)
         {
-            _ = Application.Instance.TemplatesManager.SaveTemplate(e.Panels, e.WithAdvancedSettings,
+            Application.Instance.TemplatesManager.Save(e.Panels, e.WithAdvancedSettings,
                 e.ProposedName);
         }
         private void ProcessApplicationCommandSaveAsDefault(ApplicationCommandSaveAsDefault e)
         {
-            _ = Application.Instance.TemplatesManager.SaveDefault(e.Panel);
+            Application.Instance.TemplatesManager.SaveAs(e.Panel);
         }
         private void ProcessApplicationCommandSaveIndicatorsTemplate(ApplicationCommandSaveIndicatorsTemplate e)
         {
-            _ = Application.Instance.IndicatorsTemplatesManager.SaveTemplate(e.IndicatorsSettings, e.ProposedName);
+            Application.Instance.IndicatorsTemplatesManager.AddNewTemplate(e.IndicatorsSettings, e.ProposedName);
         }
         private void ProcessApplicationCommandRenameIndicatorsTemplate(ApplicationCommandRenameIndicatorsTemplate e)
         {
@@ -796,7 +796,7 @@ namespace TradingPlatform.PresentationLayer
         }
         private void ProcessApplicationCommandDeleteIndicatorsTemplate(ApplicationCommandDeleteIndicatorsTemplate e)
         {
-            Application.Instance.IndicatorsTemplatesManager.DeleteTemplate(e.IndicatorsTemplateName);
+            Application.Instance.IndicatorsTemplatesManager.RemoveTemplate(e.IndicatorsTemplateName);
         }
         private void ProcessApplicationCommandSetLastSelectedAccount(ApplicationCommandSetLastSelectedAccount e)
         {
@@ -816,7 +816,7 @@ namespace TradingPlatform.PresentationLayer
                 if (plugin.ChildMode)
                 {
                     Plugin parentPlugin = plugin.ParentPlugin as Plugin;
-                    if (parentPlugin != null && parentPlugin.Name == nameof(IndicatorsServiceLayer)) 
+                    if (parentPlugin != null && parentPlugin.Name == "IndicatorsServiceLayer") 
                     {
                         parentPlugin.Populate(new PluginParameters(Const.DEFAULT_PARAMETER, 
                             plugin));

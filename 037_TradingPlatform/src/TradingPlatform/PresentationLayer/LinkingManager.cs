@@ -14,7 +14,7 @@ namespace TradingPlatform.PresentationLayer;
 
 public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 {
-	private IDictionary<string, LinkingStorage.DataCollector> dataCollectors;
+	private IDictionary<string, Linking.LinkDataStorage> dataCollectors;
 	private IDictionary<string, LinkingColor> linkingColors;
 	private HashSet<LinkingScope> linkingScopes;
 
@@ -38,7 +38,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 		};
 
 		SetColors(colors);
-		Application.Instance.WindowsManager.AddPluginCreatedHandler(OnPluginCreated);
+		Application.Instance.WindowsManager.WindowCreated += OnPluginCreated;
 	}
 
 	public bool TryGetLinkingState(LinkingColor color, LinkingScope scope, out object value)
@@ -52,7 +52,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 
 		// True only when the colour is known, the scope is present and a non-null value was
 		// stored; a null value counts as no state.
-		return dataCollectors.TryGetValue(color.Id, out var dataCollector) && dataCollector.TryGetValue(scope, out value) && value != null;
+		return dataCollectors.TryGetValue(color.Id, out var dataCollector) && dataCollector.TryGet(scope, out value) && value != null;
 	}
 
 	public void UpdateLinkingState(LinkingColor color, LinkingScope scope, object argument)
@@ -64,7 +64,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 
 		// Throws KeyNotFoundException for a colour that is not registered, unlike the Try methods
 		// which skip unknown colours.
-		dataCollectors[color.Id].SetValue(scope, argument);
+		dataCollectors[color.Id].Set(scope, argument);
 		var handler = StateChanged;
 		if (handler == null)
 		{
@@ -82,7 +82,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 		ValidateColorName(null, name);
 		var linkingColor = new LinkingColor(name, color);
 		linkingColors.Add(linkingColor.Id, linkingColor);
-		dataCollectors.Add(linkingColor.Id, new LinkingStorage.DataCollector(linkingScopes));
+		dataCollectors.Add(linkingColor.Id, new Linking.LinkDataStorage(linkingScopes));
 	}
 
 	public void RemoveLinkingColor(string colorId)
@@ -128,7 +128,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 
 	public void Dispose()
 	{
-		Application.Instance.WindowsManager.RemovePluginCreatedHandler(OnPluginCreated);
+		Application.Instance.WindowsManager.WindowCreated -= OnPluginCreated;
 	}
 
 	private void OnPluginCreated(object sender, WindowsManagerEventArgs args)
@@ -248,7 +248,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 
 		foreach (var scope in scopes)
 		{
-			dataCollector.Install(scope);
+			dataCollector.AttachTemplate(scope);
 		}
 	}
 
@@ -261,7 +261,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 
 		foreach (var scope in scopes)
 		{
-			dataCollector.Uninstall(scope);
+			dataCollector.DetachTemplate(scope);
 		}
 	}
 
@@ -353,8 +353,8 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 		return value.ToArray();
 	}
 
-	private LinkingStorage.DataCollector CreateDataCollector(LinkingColor color)
+	private Linking.LinkDataStorage CreateDataCollector(LinkingColor color)
 	{
-		return new LinkingStorage.DataCollector(linkingScopes);
+		return new Linking.LinkDataStorage(linkingScopes);
 	}
 }

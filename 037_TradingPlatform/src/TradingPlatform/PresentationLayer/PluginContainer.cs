@@ -38,7 +38,7 @@ namespace TradingPlatform.PresentationLayer
         /// Fires after plugin is loaded and added into container
         /// </summary>
         /// <param name="plugin">Loaded plugin</param>
-        internal virtual void InternalOnPluginAdded(IPlugin plugin)
+        internal virtual void AddPlugin(IPlugin plugin)
         {
             plugins.Add(plugin);
         }
@@ -384,7 +384,7 @@ namespace TradingPlatform.PresentationLayer
 
                 // The container is passed as the workspace only when it is a Workspace; otherwise
                 // the cast gives null.
-                Application.Instance.CreatePlugin(pluginName, fillInfo: fill, workspace: this as Workspace);
+                Application.Instance.CreatePlugin(pluginName, CreatePluginInitialInfo: fill, wrToAdd: this as Workspace);
             }
             catch (Exception ex)
             {

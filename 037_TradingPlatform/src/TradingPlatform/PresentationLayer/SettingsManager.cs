@@ -9,6 +9,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
 using TradingPlatform.BusinessLayer.Serialization;
+using TradingPlatform.BusinessLayer.Utils;
 
 namespace TradingPlatform.PresentationLayer
 {
@@ -462,6 +463,7 @@ namespace TradingPlatform.PresentationLayer
 
                 enableRTD = value;
 
+#if AREA_RTD
                 if (enableRTD)
                 {
                     Application.Instance.RDPConnectionManager.StartConnection();
@@ -470,6 +472,7 @@ namespace TradingPlatform.PresentationLayer
                 {
                     Application.Instance.RDPConnectionManager.Dispose();
                 }
+#endif
             }
         }
         private bool enableRTD = false;
@@ -1011,7 +1014,7 @@ namespace TradingPlatform.PresentationLayer
                     {
                         // The local zone is left out of the editable favorites, and the setter
                         // always puts it back at index 0.
-                        if (item.Type == TimeZoneType.Local)
+                        if (item.TimeZoneType == TimeZoneType.Local)
                         {
                             continue;
                         }
@@ -1309,7 +1312,7 @@ namespace TradingPlatform.PresentationLayer
                     }
                     if (items.TryGetValue(BetaVersionItemName, out SettingItem newVersionTypeItem))
                     {
-                        Application.Instance.UpdatesManager.SelectedVersionType = (bool)newVersionTypeItem.Value ? VersionType.Beta : VersionType.Release;
+                        Application.Instance.UpdatesManager.SelectedVersionType = (bool)newVersionTypeItem.Value ? VersionType.Beta : VersionType.Stable;
                     }
                     if (items.TryGetValue(AutoUpdateItemName, out SettingItem useAutoUpdateItem))
                     {
@@ -1566,7 +1569,7 @@ namespace TradingPlatform.PresentationLayer
                     // The local zone must always sit at index 0. It is inserted when the list is
                     // empty or starts with another zone, while the getter leaves it out of the
                     // editable list.
-                    if (Application.Instance.FavoriteTimeZones.Count == 0 || Application.Instance.FavoriteTimeZones[0].Type != TimeZoneType.Local)
+                    if (Application.Instance.FavoriteTimeZones.Count == 0 || Application.Instance.FavoriteTimeZones[0].TimeZoneType != TimeZoneType.Local)
                     {
                         Application.Instance.FavoriteTimeZones.Insert(0, new TradingPlatform.BusinessLayer.TimeZone(TimeZoneType.Local, null));
                     }

@@ -68,7 +68,7 @@ public class TemplateInfo : IPluginInfoBase, IComparable<IPluginInfoBase>, IPlug
 
     public void Remove()
     {
-        Application.Instance.TemplatesManager.Remove(this);
+        Application.Instance.TemplatesManager.Delete(this);
     }
 
     public void Rename(Action updateAction)

@@ -184,7 +184,7 @@ namespace TradingPlatform.PresentationLayer
                 // right after.
                 using (Template template = new Template())
                 {
-                    template.Load(tempate.FileName, showsettings: true);
+                    template.Load(tempate.FileName);
                 }
             }
             catch (Exception ex)
@@ -213,7 +213,7 @@ namespace TradingPlatform.PresentationLayer
 
                     using (TemplateExtractSettings itemsetting = new TemplateExtractSettings() { Plugin = plugin })
                     {
-                        itemsetting.Load(template.FileName, showsettings: false);
+                        itemsetting.Load(template.FileName);
                         // Only templates holding exactly one plugin of the requested kind count as
                         // bound to it.
                         if (itemsetting.Loadedsettings != null && itemsetting.PluginsCount == 1)
@@ -245,7 +245,7 @@ namespace TradingPlatform.PresentationLayer
             {
                 using (TemplateExtractSettings itemsetting = new TemplateExtractSettings() { Plugin = pluginname })
                 {
-                    itemsetting.Load(tempate.FileName, showsettings: false);
+                    itemsetting.Load(tempate.FileName);
                     return itemsetting.Loadedsettings;
                 }
 
@@ -275,7 +275,7 @@ namespace TradingPlatform.PresentationLayer
             using (Template template = new Template() { ShortName = shortName.Name })
             {
                 foreach (IPlugin plugin in plugins)
-                    template.낿(plugin);
+                    template.AddPlugin(plugin);
 
                 string fileName = renamed.Name + a.bt.낒낡();
                 string path = Path.Combine(FilesHelper.PathTemplatesFolder, fileName);
@@ -393,7 +393,7 @@ namespace TradingPlatform.PresentationLayer
                     var templateName = Path.GetFileNameWithoutExtension(files[i]);
                     var temp = new Template();
                     // Short loading reads only what is needed for the short name.
-                    temp.Load(files[i], showsettings: false, short_loading: true);
+                    temp.Load(files[i], loadOnlyMetaInfo: true);
                     // found template adding to the templates list
                     var template = new TemplateInfo
                                        {

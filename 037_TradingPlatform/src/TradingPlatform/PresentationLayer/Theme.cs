@@ -189,7 +189,7 @@ public class Theme : ITheme, IDisposable, IComparable
 		// Layout: the charset line, then a :root block holding the colour chunks, then a blank
 		// line and the import lines inside the same block, then a closing brace.
 		List<string> lines = ["@charset \"UTF-8\";", ":root {"];
-        lines.AddRange(_colorsContainer.GetCssChunks());
+        lines.AddRange(_colorsContainer.GetPaletteEntries());
         if (_urls.Any())
 		{
 			lines.Add(string.Empty);
@@ -249,7 +249,7 @@ public class Theme : ITheme, IDisposable, IComparable
 				catch { }
 			}
 			// Colours are applied in one call, only after every line is read.
-			_colorsContainer.UpdateColors(colors);
+			_colorsContainer.LoadColors(colors);
 		}
 		catch { }
 	}

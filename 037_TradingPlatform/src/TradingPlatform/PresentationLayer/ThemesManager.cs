@@ -123,8 +123,8 @@ public class ThemesManager : IThemesManager, IDisposable
 			throw new ArgumentException("Theme with the same name (" + parameters.Name + ") has been already added.");
 
 		Theme theme = new(parameters.Name, ThemeType.Custom);
-		theme.Update(parameters.ColorsContainer);
-		theme.Update(parameters.Urls);
+		theme.UpdateColors(parameters.ColorsContainer);
+		theme.UpdateUrls(parameters.Urls);
 		this.themes.Add(theme);
 		this.themes.Sort(ThemeComparer.Instance);
 		this.RaiseThemeAdded(theme);
@@ -144,14 +144,14 @@ public class ThemesManager : IThemesManager, IDisposable
 		Theme theme = this.customThemes.FirstOrDefault((e) => e.Name == parameters.Name);
 		if(theme != null)
 		{
-			theme.Update(parameters.ColorsContainer);
-			theme.Update(parameters.Urls);
+			theme.UpdateColors(parameters.ColorsContainer);
+			theme.UpdateUrls(parameters.Urls);
 			return theme;
 		}
 
 		theme = new Theme(parameters.Name, ThemeType.Temporary);
-		theme.Update(parameters.ColorsContainer);
-		theme.Update(parameters.Urls);
+		theme.UpdateColors(parameters.ColorsContainer);
+		theme.UpdateUrls(parameters.Urls);
 		this.customThemes.Add(theme);
 		return theme;
 	}
@@ -168,7 +168,7 @@ public class ThemesManager : IThemesManager, IDisposable
 			return;
 
 		if(parameters.Urls != null)
-			source.Update(parameters.Urls);
+			source.UpdateUrls(parameters.Urls);
 
 		// Renaming checks only the visible themes for clashes, so a temporary theme of the same
 		// name does not block it. Listeners get the renamed event before any colour change is
@@ -178,7 +178,7 @@ public class ThemesManager : IThemesManager, IDisposable
 			if(this.AvailableThemes.Any((i) => i.Name == parameters.Name))
 				throw new ArgumentException("Theme with the same name (" + parameters.Name + ") has been already added.");
 
-			source.Update(parameters.Name);
+			source.UpdateName(parameters.Name);
 			this.RaiseThemeRenamed(theme);
 		}
 
@@ -186,7 +186,7 @@ public class ThemesManager : IThemesManager, IDisposable
 		// with it as both current and previous.
 		if(parameters.ColorsContainer != null && !Equals(theme.GetColorsContainer(), parameters.ColorsContainer))
 		{
-			source.Update(parameters.ColorsContainer);
+			source.UpdateColors(parameters.ColorsContainer);
 			if(Equals(this.SelectedTheme, theme))
 				this.RaiseSelectedThemeChanged(this.SelectedTheme);
 		}

@@ -279,7 +279,7 @@ namespace TradingPlatform.PresentationLayer
 
                         var root = XElement.Load(stream);
                         var newAppVersions = new AppVersionsFileWrapper();
-                        newAppVersions.FromXElement(root);
+                        newAppVersions.FromXElement(root, new TradingPlatform.BusinessLayer.Serialization.DeserializationInfo());
 
                         this.appVersions = newAppVersions;
                         NewVersionIsAvailable();

@@ -20,7 +20,7 @@ using TradingPlatform.PresentationLayer.HelpersClasses;
 
 namespace TradingPlatform.PresentationLayer
 {
-	class WorkspacesManager : ILocalizable, IDisposable, IBrowserFactory
+	partial class WorkspacesManager : ILocalizable, IDisposable, IBrowserFactory
 	{
 		private INativeDispatcher dispatcher;
 		private Workspace activeWorkspace;
@@ -110,7 +110,7 @@ namespace TradingPlatform.PresentationLayer
 
 				if (activeWorkspace != null)
 				{
-					this.activeWorkspace.SyncViaFilesystemAfterSerialize();
+					this.activeWorkspace.Deactivate();
 
 					if (Application.Instance.SettingsManager.UnloadInactiveWorkspaces)
 					{
@@ -138,7 +138,7 @@ namespace TradingPlatform.PresentationLayer
 					if (this.activeWorkspace.State == WorkspaceState.NotInitialized && !string.IsNullOrEmpty(this.activeWorkspace.FileName))
 						Application.Instance.Dispatcher.Invoke(() => SetStateActiveToActiveWorkspace());
 
-					this.activeWorkspace.ArrangeWindows();
+					this.activeWorkspace.Activate();
 				}
 			}
 		}
@@ -212,7 +212,7 @@ namespace TradingPlatform.PresentationLayer
 			Application.Instance.OnAsyncTimer += new Action(OnSyncTimer);
 			Application.Instance.SettingsManager.ActiveWindowBoundChanged += OnTerminalBoundChanged;
 			Application.Instance.UpdateSettings += OnSettingsChanged;
-			Plugins.Application.Instance.Themes.SelectedThemeChanged += OnSelectedThemeChanged;
+			TradingPlatform.PresentationLayer.Plugins.Application.Instance.Themes.SelectedThemeChanged += OnSelectedThemeChanged;
 
 			CheckDefaultPluginSettings();
 			SetAllThemeChanged();
@@ -376,7 +376,7 @@ namespace TradingPlatform.PresentationLayer
 				// load one workspace:
 				for (int i = 0; i < Workspaces.Count; i++)
 					if (this.Workspaces[i] != activeWorkspace)
-						this.Workspaces[i].SyncViaFilesystemAfterSerialize();
+						this.Workspaces[i].Deactivate();
 
 				ActiveWorkspace = activeWorkspace;
 			}
@@ -384,12 +384,12 @@ namespace TradingPlatform.PresentationLayer
 			{
 				// load first workspace:
 				for (int i = 1; i < Workspaces.Count; i++)
-					Workspaces[i].SyncViaFilesystemAfterSerialize();
+					Workspaces[i].Deactivate();
 
 				ActiveWorkspace = Workspaces[0];
 			}
 
-			Application.Instance.CreateCommanUpdate();
+			Application.Instance.OnWorkspaceListChanged();
 			State = WorkspacesManagerState.Loaded;
 
 			Core.Instance.Loggers.Log("Workspaces molule synchronized.", LoggingLevel.System);
@@ -1152,7 +1152,7 @@ namespace TradingPlatform.PresentationLayer
 			{
 				if (Workspaces != null)
 					foreach (Workspace item in Workspaces)
-						item.OnSyncTimer();
+						item.OnAsyncTimer();
 			}
 			catch (Exception ex)
 			{
@@ -1219,7 +1219,7 @@ namespace TradingPlatform.PresentationLayer
 		{
 			if (this.Workspaces != null)
 				foreach (Workspace item in Workspaces)
-					item.OnSettingsChanged();
+					item.UpdateSettings();
 
 			if (cachingPluginsCollection != null)
 				foreach (KeyValuePair<string, IPlugin> item in cachingPluginsCollection)

@@ -1,0 +1,860 @@
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Globalization;
+using System.Linq;
+using System.Net.Http;
+using System.Net.WebSockets;
+using System.Security.Cryptography;
+using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using PoloniexVendor.PoloniexAPI.Models;
+using PoloniexVendor.PoloniexAPI.Utilities;
+using PoloniexVendor.Resources;
+using TradingPlatform.BusinessLayer;
+
+namespace PoloniexVendor.PoloniexAPI
+{
+    /// <summary>
+    /// The vendor's client of the exchange: the public REST commands (GET /public?command=…), the
+    /// private ones (POST /tradingApi, form body with an increasing nonce, signed with HMAC-SHA512 of
+    /// the body by the secret key in the Sign header, the API key in the Key header), and the push
+    /// socket: one channel per pair (book snapshot "i", book changes "o", trades "t") and the
+    /// signed account channel 1000 (new order "n", order change "o", own trade "t", balance "b").
+    /// </summary>
+    internal sealed class PoloniexClient
+    {
+        /// <summary>
+        /// Base address of the REST API.
+        /// </summary>
+        public static string RestUrl = PoloniexAPIUtilities.POLONIEX_URL;
+
+        /// <summary>
+        /// Address of the push socket.
+        /// </summary>
+        public static string WebSocketUrl = "wss://api2.poloniex.com";
+
+        private const int AccountChannel = 1000;
+        private const int HeartbeatChannel = 1010;
+
+        private static readonly HttpClient Http = new() { Timeout = TimeSpan.FromSeconds(30) };
+
+        private readonly string apiKey;
+        private readonly string secretKey;
+        private long nonce = DateTime.UtcNow.Ticks;
+
+        private readonly JsonSerializerSettings jsonSettings = new()
+        {
+            DateTimeZoneHandling = DateTimeZoneHandling.Utc,
+            Culture = CultureInfo.InvariantCulture,
+        };
+
+        private readonly ConcurrentDictionary<string, PoloniexTicker> markets = new();
+        private readonly ConcurrentDictionary<int, string> pairById = new();
+        private readonly ConcurrentDictionary<string, PoloniexQuoteLevelII> books = new();
+        private readonly ConcurrentDictionary<long, PoloniexOrder> knownOrders = new();
+        private readonly ConcurrentDictionary<long, bool> placedMargin = new();
+        private Dictionary<string, PoloniexCurrency> currencies;
+
+        private ClientWebSocket socket;
+        private CancellationTokenSource socketStop;
+        private readonly SemaphoreSlim sendLock = new(1, 1);
+        private volatile bool stopped;
+
+        public PoloniexClient(string apiKey, string secretKey)
+        {
+            this.apiKey = apiKey;
+            this.secretKey = secretKey;
+        }
+
+        public event Action<PoloniexQuote> OnQuote;
+        public event Action<PoloniexQuoteLevelII> OnQuoteLevel2;
+        public event Action<PoloniexLast> OnLast;
+        public event Action<PoloniexTick> OnTradeHistoryUpdate;
+        public event Action<PoloniexOrder> OnOrderUpdate;
+        public event Action<PoloniexOrder> OnOrderClose;
+        public event Action<PoloniexPosition> OnMarginPositionUpdate;
+        public event Action<PoloniexPosition> OnMarginPositionClose;
+        public event Action<PoloniexAccount> OnAccountsChanged;
+        public event Action OnConnectSockets;
+        public event Action OnDisconnectSockets;
+        public event Action<Exception> OnError;
+
+        /// <summary>
+        /// The pairs subscribed per subscription type.
+        /// </summary>
+        public PoloniexSubscriptionCache SubscriptionCache { get; } = new();
+
+        /// <summary>
+        /// Open margin positions by position id (the pair).
+        /// </summary>
+        public ConcurrentDictionary<string, PoloniexPosition> PositionsCache { get; } = new();
+
+        /// <summary>
+        /// Duration of the last REST request.
+        /// </summary>
+        public TimeSpan RoundTripTime { get; private set; }
+
+        public bool IsConnected => socket?.State == WebSocketState.Open;
+
+        /// <summary>
+        /// Currencies by name, read once from the exchange.
+        /// </summary>
+        public Dictionary<string, PoloniexCurrency> Currencies => currencies ??= LoadCurrencies().Result;
+
+        /// <summary>
+        /// Token of the requests; the vendor later replaces it through PoloniexExtensions.
+        /// </summary>
+        public void SetCancellationToken(CancellationToken token) => PoloniexExtensions.ConnectionCancellationToken = token;
+
+        #region Public REST
+
+        public async Task<Dictionary<string, PoloniexTicker>> GetMarkets()
+        {
+            currencies ??= await LoadCurrencies();
+            var tickers = await GetTickers();
+            foreach (var pair in tickers.ToList())
+            {
+                var ticker = pair.Value;
+                if (ticker.BaseCurrencyName == null || !currencies.TryGetValue(ticker.BaseCurrencyName, out var baseCurrency) ||
+                    !currencies.TryGetValue(ticker.QuotingCurrencyName, out var quotingCurrency))
+                {
+                    // A pair of an unknown currency can't become a symbol.
+                    tickers.Remove(pair.Key);
+                    continue;
+                }
+
+                ticker.BaseCurrency = baseCurrency;
+                ticker.QuotingCurrency = quotingCurrency;
+                ticker.Description = ticker.PlatformSymbol;
+                markets[ticker.PoloniexSymbol] = ticker;
+                pairById[ticker.Id] = ticker.PoloniexSymbol;
+            }
+
+            return tickers;
+        }
+
+        public async Task<Dictionary<string, PoloniexTicker>> GetTickers()
+        {
+            var tickers = await PublicRequest<Dictionary<string, PoloniexTicker>>("returnTicker");
+            return PoloniexAPIUtilities.ProcessTickersResponse(tickers);
+        }
+
+        private async Task<Dictionary<string, PoloniexCurrency>> LoadCurrencies()
+        {
+            var result = await PublicRequest<Dictionary<string, PoloniexCurrency>>("returnCurrencies");
+            foreach (var pair in result)
+                pair.Value.Name = pair.Key;
+            return result;
+        }
+
+        /// <summary>
+        /// Candles of a pair; the period is in seconds, start and end are Unix seconds.
+        /// </summary>
+        public Task<List<PoloniexCandle>> GetOHLCV(string symbol, int period, int start, int end) =>
+            PublicRequest<List<PoloniexCandle>>("returnChartData", ("currencyPair", symbol), ("period", Int(period)), ("start", Int(start)), ("end", Int(end)));
+
+        /// <summary>
+        /// Public trades of a pair between start and end (Unix seconds), newest first.
+        /// </summary>
+        public async Task<List<PoloniexTick>> GetTradeHistory(string symbol, int start, int end)
+        {
+            var trades = await PublicRequest<List<PoloniexTick>>("returnTradeHistory", ("currencyPair", symbol), ("start", Int(start)), ("end", Int(end)));
+            foreach (var trade in trades)
+            {
+                trade.Symbol = symbol;
+                if (markets.TryGetValue(symbol, out var ticker))
+                    trade.Ticker = ticker;
+            }
+
+            return trades;
+        }
+
+        #endregion
+
+        #region Private REST
+
+        /// <summary>
+        /// The account's own trades of all pairs between start and end (Unix seconds).
+        /// </summary>
+        public async Task<List<PoloniexTick>> GetTradeHistory(int start, int end)
+        {
+            var response = await PrivateRequest("returnTradeHistory", ("currencyPair", "all"), ("start", Int(start)), ("end", Int(end)), ("limit", "10000"));
+            var result = new List<PoloniexTick>();
+            if (response is not JObject byPair)
+                return result;
+
+            foreach (var pair in byPair.Properties())
+            {
+                foreach (var trade in pair.Value.ToObject<List<PoloniexTick>>(Serializer))
+                {
+                    trade.Symbol = pair.Name;
+                    if (markets.TryGetValue(pair.Name, out var ticker))
+                        trade.Ticker = ticker;
+                    result.Add(trade);
+                }
+            }
+
+            return result.OrderBy(t => t.Date).ToList();
+        }
+
+        /// <summary>
+        /// Open orders of all pairs (exchange and margin).
+        /// </summary>
+        public async Task<List<PoloniexOrder>> GetAllOpenOrdersAndMargin()
+        {
+            var response = await PrivateRequest("returnOpenOrders", ("currencyPair", "all"));
+            var result = new List<PoloniexOrder>();
+            if (response is not JObject byPair)
+                return result;
+
+            foreach (var pair in byPair.Properties())
+            {
+                foreach (var order in pair.Value.ToObject<List<PoloniexOrder>>(Serializer))
+                {
+                    order.Symbol = pair.Name;
+                    order.Status = order.StartingAmount > order.Amount ? PoloniexOrderStatus.PartiallyFilled : PoloniexOrderStatus.Open;
+                    knownOrders[order.OrderId] = order;
+                    result.Add(order);
+                }
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// Open margin positions of all pairs; pairs without a position are left out.
+        /// </summary>
+        public async Task<List<PoloniexPosition>> GetMarginPositions()
+        {
+            var response = await PrivateRequest("getMarginPosition", ("currencyPair", "all"));
+            var result = new List<PoloniexPosition>();
+            if (response is not JObject byPair)
+                return result;
+
+            foreach (var pair in byPair.Properties())
+            {
+                var position = ReadPosition(pair.Name, (JObject)pair.Value);
+                if (position == null)
+                    continue;
+                PositionsCache[position.Symbol] = position;
+                result.Add(position);
+            }
+
+            return result;
+        }
+
+        private PoloniexPosition ReadPosition(string symbol, JObject json)
+        {
+            var position = json.ToObject<PoloniexPosition>(Serializer);
+            if (position.Side == PoloniexOrderSide.None || position.Amount == 0)
+                return null;
+            position.Symbol = symbol;
+            if (markets.TryGetValue(symbol, out var ticker))
+                position.Ticker = ticker;
+            return position;
+        }
+
+        /// <summary>
+        /// The exchange and margin accounts, with the fee tier and the margin summary.
+        /// </summary>
+        public async Task<List<PoloniexAccount>> GetAccounts()
+        {
+            var fee = (await PrivateRequest("returnFeeInfo")).ToObject<낷.FeeInfo>(Serializer);
+            var summary = (await PrivateRequest("returnMarginAccountSummary")).ToObject<낷.MarginSummary>(Serializer);
+
+            var exchange = new PoloniexAccount(PoloniexAccountType.Spot) { Name = PoloniexResources.Exchange, FeeInfo = fee };
+            var margin = new PoloniexAccount(PoloniexAccountType.Margin) { Name = PoloniexResources.Margin, FeeInfo = fee, MarginSummary = summary };
+            return new List<PoloniexAccount> { exchange, margin };
+        }
+
+        /// <summary>
+        /// Balances by currency: available, on orders and the value in bitcoin.
+        /// </summary>
+        public async Task<Dictionary<string, 낷.CurrencyBalance>> GetBalances() =>
+            (await PrivateRequest("returnCompleteBalances")).ToObject<Dictionary<string, 낷.CurrencyBalance>>(Serializer);
+
+        /// <summary>
+        /// Deposits and withdrawals between start and end (Unix seconds).
+        /// </summary>
+        public async Task<List<낷.DepositWithdrawal>> GetDepositsWithdrawals(int start, int end)
+        {
+            var response = await PrivateRequest("returnDepositsWithdrawals", ("start", Int(start)), ("end", Int(end)));
+            var result = new List<낷.DepositWithdrawal>();
+            foreach (var (key, type) in new[] { ("deposits", PoloniexTransferType.Deposit), ("withdrawals", PoloniexTransferType.Withdrawal) })
+            {
+                if (response[key] is not JArray items)
+                    continue;
+                foreach (var item in items.ToObject<List<낷.DepositWithdrawal>>(Serializer))
+                {
+                    item.Type = type;
+                    result.Add(item);
+                }
+            }
+
+            return result.OrderBy(x => x.DateTime).ToList();
+        }
+
+        /// <summary>
+        /// Sends an order command: buy/sell (exchange), marginBuy/marginSell, moveOrder, cancelOrder
+        /// or closeMarginPosition. An exchange refusal comes back as an unsuccessful result.
+        /// </summary>
+        public async Task<PoloniexResponse> PlaceOrder(PoloniexOrderRequest order)
+        {
+            string command;
+            var parameters = new List<(string, string)>();
+            switch (order.PoloniexOrderType)
+            {
+                case PoloniexOrderType.ExchangeBUY:
+                case PoloniexOrderType.ExchangeSELL:
+                case PoloniexOrderType.BuyMargin:
+                case PoloniexOrderType.SellMargin:
+                    command = order.PoloniexOrderType switch
+                    {
+                        PoloniexOrderType.ExchangeBUY => "buy",
+                        PoloniexOrderType.ExchangeSELL => "sell",
+                        PoloniexOrderType.BuyMargin => "marginBuy",
+                        _ => "marginSell",
+                    };
+                    parameters.Add(("currencyPair", order.Symbol));
+                    parameters.Add(("rate", Num(order.Price)));
+                    parameters.Add(("amount", Num(order.Amount)));
+                    if (!string.IsNullOrEmpty(order.TimeInForce))
+                        parameters.Add((order.TimeInForce, "1"));
+                    break;
+                case PoloniexOrderType.ModifyOrder:
+                    command = "moveOrder";
+                    parameters.Add(("orderNumber", order.OrderId.ToString(CultureInfo.InvariantCulture)));
+                    parameters.Add(("rate", Num(order.Price)));
+                    if (order.Amount > 0)
+                        parameters.Add(("amount", Num(order.Amount)));
+                    if (!string.IsNullOrEmpty(order.TimeInForce))
+                        parameters.Add((order.TimeInForce, "1"));
+                    break;
+                case PoloniexOrderType.CancelOrder:
+                    command = "cancelOrder";
+                    parameters.Add(("orderNumber", order.OrderId.ToString(CultureInfo.InvariantCulture)));
+                    break;
+                case PoloniexOrderType.ClosePosition:
+                    command = "closeMarginPosition";
+                    parameters.Add(("currencyPair", order.Symbol));
+                    break;
+                default:
+                    return PoloniexResponse.FromError($"Unsupported order type {order.PoloniexOrderType}");
+            }
+
+            JToken response;
+            try
+            {
+                response = await PrivateRequest(command, parameters.ToArray());
+            }
+            catch (PoloniexApiException ex)
+            {
+                return PoloniexResponse.FromError(ex.Message);
+            }
+
+            var result = new PoloniexResponse { Success = true, Message = response.Value<string>("message") };
+            if (response["success"] != null && response["success"].Type == JTokenType.Integer && response.Value<int>("success") == 0)
+                return PoloniexResponse.FromError(result.Message ?? command);
+            if (response["orderNumber"] != null && long.TryParse(response.Value<string>("orderNumber"), NumberStyles.Integer, CultureInfo.InvariantCulture, out var orderNumber))
+            {
+                result.OrderId = orderNumber;
+                placedMargin[orderNumber] = order.PoloniexOrderType is PoloniexOrderType.BuyMargin or PoloniexOrderType.SellMargin
+                    || (order.PoloniexOrderType == PoloniexOrderType.ModifyOrder && placedMargin.TryGetValue(order.OrderId, out var wasMargin) && wasMargin);
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// The state of one order.
+        /// </summary>
+        public async Task<PoloniexOrder> GetOrderStatusById(long orderId)
+        {
+            var response = await PrivateRequest("returnOrderStatus", ("orderNumber", orderId.ToString(CultureInfo.InvariantCulture)));
+            var result = response["result"] as JObject;
+            if (response.Value<int?>("success") != 1 || result == null || result[orderId.ToString(CultureInfo.InvariantCulture)] is not JObject json)
+                throw new PoloniexApiException(result?.Value<string>("error") ?? $"Order {orderId} status is not available");
+
+            var order = json.ToObject<PoloniexOrder>(Serializer);
+            order.OrderId = orderId;
+            order.Symbol = json.Value<string>("currencyPair");
+            order.Status = json.Value<string>("status") switch
+            {
+                "Open" => PoloniexOrderStatus.Open,
+                "Partially filled" => PoloniexOrderStatus.PartiallyFilled,
+                "Filled" => PoloniexOrderStatus.Filled,
+                "Canceled" or "Cancelled" => PoloniexOrderStatus.Canceled,
+                _ => PoloniexOrderStatus.New,
+            };
+            return order;
+        }
+
+        #endregion
+
+        #region Push socket
+
+        /// <summary>
+        /// Opens the push socket, signs in to the account channel and subscribes the pairs already
+        /// asked for.
+        /// </summary>
+        public void Connect()
+        {
+            stopped = false;
+            OpenSocket().GetAwaiter().GetResult();
+        }
+
+        public void Disconnect()
+        {
+            stopped = true;
+            socketStop?.Cancel();
+            try
+            {
+                if (socket?.State == WebSocketState.Open)
+                    socket.CloseAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None).Wait(2000);
+            }
+            catch
+            {
+                // the socket is gone already
+            }
+
+            socket?.Dispose();
+            socket = null;
+            books.Clear();
+        }
+
+        public void Subscribe(PoloniexTicker ticker, PoloniexSubscribeType type)
+        {
+            var hadChannel = NeedsChannel(ticker.PoloniexSymbol);
+            SubscriptionCache.AddSubscription(ticker, type);
+            markets.TryAdd(ticker.PoloniexSymbol, ticker);
+            pairById.TryAdd(ticker.Id, ticker.PoloniexSymbol);
+
+            if (!hadChannel && NeedsChannel(ticker.PoloniexSymbol))
+            {
+                Send(new JObject { ["command"] = "subscribe", ["channel"] = ticker.PoloniexSymbol });
+            }
+            else if (type == PoloniexSubscribeType.Level2 && books.TryGetValue(ticker.PoloniexSymbol, out var book))
+            {
+                // A new book user gets the book held already.
+                OnQuoteLevel2?.Invoke(book.Clone());
+            }
+        }
+
+        public void Unsubscribe(PoloniexTicker ticker, PoloniexSubscribeType type)
+        {
+            var hadChannel = NeedsChannel(ticker.PoloniexSymbol);
+            SubscriptionCache.RemoveSubscription(ticker, type);
+            if (hadChannel && !NeedsChannel(ticker.PoloniexSymbol))
+            {
+                Send(new JObject { ["command"] = "unsubscribe", ["channel"] = ticker.PoloniexSymbol });
+                books.TryRemove(ticker.PoloniexSymbol, out _);
+            }
+        }
+
+        /// <summary>
+        /// Best bid and ask of a pair whose book is held.
+        /// </summary>
+        public bool TryGetQuoteLevel2(PoloniexTicker ticker, out PoloniexQuote quote)
+        {
+            quote = null;
+            if (!books.TryGetValue(ticker.PoloniexSymbol, out var book))
+                return false;
+            lock (book)
+            {
+                if (book.Asks == null || book.Bids == null || book.Asks.Count == 0 || book.Bids.Count == 0)
+                    return false;
+                quote = book.ToQuote();
+            }
+
+            return true;
+        }
+
+        private bool NeedsChannel(string symbol) =>
+            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) ||
+            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2) ||
+            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Trades);
+
+        private async Task OpenSocket()
+        {
+            socketStop = new CancellationTokenSource();
+            var ws = new ClientWebSocket();
+            await ws.ConnectAsync(new Uri(WebSocketUrl), socketStop.Token);
+            socket = ws;
+
+            if (!string.IsNullOrEmpty(apiKey))
+            {
+                var payload = "nonce=" + NextNonce();
+                Send(new JObject
+                {
+                    ["command"] = "subscribe",
+                    ["channel"] = AccountChannel,
+                    ["key"] = apiKey,
+                    ["payload"] = payload,
+                    ["sign"] = Sign(payload),
+                });
+            }
+
+            foreach (var ticker in SubscriptionCache.AllTickers().Where(t => NeedsChannel(t.PoloniexSymbol)))
+                Send(new JObject { ["command"] = "subscribe", ["channel"] = ticker.PoloniexSymbol });
+
+            var stop = socketStop;
+            _ = Task.Run(() => ReceiveLoop(ws, stop));
+            OnConnectSockets?.Invoke();
+        }
+
+        private void Send(JObject command)
+        {
+            var ws = socket;
+            if (ws == null || ws.State != WebSocketState.Open)
+                return;
+            sendLock.Wait();
+            try
+            {
+                ws.SendAsync(Encoding.UTF8.GetBytes(command.ToString(Formatting.None)), WebSocketMessageType.Text, true, CancellationToken.None).GetAwaiter().GetResult();
+            }
+            catch (Exception ex)
+            {
+                OnError?.Invoke(ex);
+            }
+            finally
+            {
+                sendLock.Release();
+            }
+        }
+
+        private async Task ReceiveLoop(ClientWebSocket ws, CancellationTokenSource stop)
+        {
+            var buffer = new byte[64 * 1024];
+            var message = new System.IO.MemoryStream();
+            try
+            {
+                while (ws.State == WebSocketState.Open && !stop.IsCancellationRequested)
+                {
+                    var received = await ws.ReceiveAsync(buffer, stop.Token);
+                    if (received.MessageType == WebSocketMessageType.Close)
+                        break;
+                    message.Write(buffer, 0, received.Count);
+                    if (!received.EndOfMessage)
+                        continue;
+                    var text = Encoding.UTF8.GetString(message.ToArray());
+                    message.SetLength(0);
+                    try
+                    {
+                        await ProcessMessage(text);
+                    }
+                    catch (Exception ex)
+                    {
+                        OnError?.Invoke(ex);
+                    }
+                }
+            }
+            catch (Exception ex) when (!stop.IsCancellationRequested)
+            {
+                OnError?.Invoke(ex);
+            }
+            catch
+            {
+                // stopped by Disconnect
+            }
+
+            if (stopped || stop.IsCancellationRequested)
+                return;
+
+            OnDisconnectSockets?.Invoke();
+            books.Clear();
+            // The socket went away without Disconnect: open it again.
+            while (!stopped)
+            {
+                try
+                {
+                    await Task.Delay(1000);
+                    if (!stopped)
+                        await OpenSocket();
+                    return;
+                }
+                catch (Exception ex)
+                {
+                    OnError?.Invoke(ex);
+                }
+            }
+        }
+
+        private async Task ProcessMessage(string text)
+        {
+            if (JToken.Parse(text) is not JArray message || message.Count == 0)
+                return;
+
+            var channel = message[0].Value<int>();
+            if (channel == HeartbeatChannel || message.Count < 3 || message[2] is not JArray updates)
+                return;
+
+            if (channel == AccountChannel)
+            {
+                foreach (var update in updates.OfType<JArray>())
+                    await ProcessAccountUpdate(update);
+                return;
+            }
+
+            foreach (var update in updates.OfType<JArray>())
+                ProcessPairUpdate(channel, update);
+        }
+
+        private void ProcessPairUpdate(int channel, JArray update)
+        {
+            var now = Core.Instance.TimeUtils.DateTimeUtcNow;
+            switch (update[0].Value<string>())
+            {
+                case "i":
+                {
+                    var data = (JObject)update[1];
+                    var symbol = data.Value<string>("currencyPair");
+                    pairById[channel] = symbol;
+                    var book = new PoloniexQuoteLevelII
+                    {
+                        Symbol = symbol,
+                        DateTime = now,
+                        Asks = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][0]),
+                        Bids = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][1]),
+                    };
+                    books[symbol] = book;
+                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2))
+                        OnQuoteLevel2?.Invoke(book.Clone());
+                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) && TryGetQuoteLevel2(markets.GetValueOrDefault(symbol) ?? new PoloniexTicker { PoloniexSymbol = symbol }, out var first))
+                        OnQuote?.Invoke(first);
+                    break;
+                }
+                case "o":
+                {
+                    if (!pairById.TryGetValue(channel, out var symbol))
+                        return;
+                    var change = new PoloniexQuoteLevelII
+                    {
+                        Symbol = symbol,
+                        DateTime = now,
+                        Side = update[1].Value<int>() == 1 ? PoloniexOrderSide.Bid : PoloniexOrderSide.Sell,
+                        Price = update[2].Value<double>(),
+                        Size = update[3].Value<double>(),
+                    };
+                    var topChanged = false;
+                    if (books.TryGetValue(symbol, out var book))
+                    {
+                        lock (book)
+                        {
+                            try
+                            {
+                                topChanged = book.ApplyUpdate(change);
+                            }
+                            catch (InvalidOperationException)
+                            {
+                                // a side was or became empty
+                                topChanged = true;
+                            }
+                        }
+                    }
+
+                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2))
+                        OnQuoteLevel2?.Invoke(change);
+                    if (topChanged && SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) && TryGetQuoteLevel2(markets.GetValueOrDefault(symbol) ?? new PoloniexTicker { PoloniexSymbol = symbol }, out var quote))
+                        OnQuote?.Invoke(quote);
+                    break;
+                }
+                case "t":
+                {
+                    if (!pairById.TryGetValue(channel, out var symbol) || !SubscriptionCache.Has(symbol, PoloniexSubscribeType.Trades))
+                        return;
+                    OnLast?.Invoke(new PoloniexLast
+                    {
+                        Id = update[1].Value<string>(),
+                        Symbol = symbol,
+                        Side = update[2].Value<int>() == 1 ? PoloniexOrderSide.Buy : PoloniexOrderSide.Sell,
+                        Price = update[3].Value<double>(),
+                        Size = update[4].Value<double>(),
+                        DateTime = DateTimeOffset.FromUnixTimeSeconds(update[5].Value<long>()).UtcDateTime,
+                    });
+                    break;
+                }
+            }
+        }
+
+        private async Task ProcessAccountUpdate(JArray update)
+        {
+            switch (update[0].Value<string>())
+            {
+                case "n":
+                {
+                    var orderId = update[2].Value<long>();
+                    pairById.TryGetValue(update[1].Value<int>(), out var symbol);
+                    var order = new PoloniexOrder
+                    {
+                        OrderId = orderId,
+                        Symbol = symbol,
+                        Side = update[3].Value<int>() == 1 ? PoloniexOrderSide.Buy : PoloniexOrderSide.Sell,
+                        Price = update[4].Value<double>(),
+                        Amount = update[5].Value<double>(),
+                        Date = ParseDate(update[6].Value<string>()),
+                        StartingAmount = update.Count > 7 ? update[7].Value<double>() : update[5].Value<double>(),
+                        Margin = placedMargin.TryGetValue(orderId, out var margin) && margin,
+                        Status = PoloniexOrderStatus.Open,
+                    };
+                    knownOrders[orderId] = order;
+                    OnOrderUpdate?.Invoke(order);
+                    break;
+                }
+                case "o":
+                {
+                    var orderId = update[1].Value<long>();
+                    if (!knownOrders.TryGetValue(orderId, out var order))
+                        return;
+                    var left = update[2].Value<double>();
+                    if (left > 0)
+                    {
+                        order.Amount = left;
+                        order.Status = PoloniexOrderStatus.PartiallyFilled;
+                        OnOrderUpdate?.Invoke(order);
+                        return;
+                    }
+
+                    var canceled = update.Count > 3 && update[3].Value<string>() == "c";
+                    order.Status = canceled ? PoloniexOrderStatus.Canceled : PoloniexOrderStatus.Filled;
+                    if (!canceled && order.StartingAmount > 0)
+                        order.Amount = order.StartingAmount;
+                    OnOrderClose?.Invoke(order);
+                    break;
+                }
+                case "t":
+                {
+                    var orderId = update[6].Value<long>();
+                    knownOrders.TryGetValue(orderId, out var order);
+                    var price = update[2].Value<double>();
+                    var amount = update[3].Value<double>();
+                    var trade = new PoloniexTick
+                    {
+                        TradeId = update[1].Value<long>(),
+                        GlobalTradeId = update[1].Value<long>(),
+                        OrderId = orderId,
+                        Price = price,
+                        Amount = amount,
+                        Fee = update[4].Value<double>(),
+                        Category = update[5].Value<int>() == 2 ? PoloniexOrderCategory.MarginTrade : PoloniexOrderCategory.Exchange,
+                        Date = ParseDate(update[8].Value<string>()),
+                        Total = update.Count > 10 ? update[10].Value<double>() : price * amount,
+                        Symbol = order?.Symbol,
+                        Side = order?.Side ?? PoloniexOrderSide.None,
+                    };
+                    if (trade.Symbol != null && markets.TryGetValue(trade.Symbol, out var ticker))
+                        trade.Ticker = ticker;
+                    OnTradeHistoryUpdate?.Invoke(trade);
+
+                    if (trade.Category == PoloniexOrderCategory.MarginTrade && trade.Symbol != null)
+                        await RefreshPosition(trade.Symbol);
+                    break;
+                }
+                case "b":
+                {
+                    var wallet = update[2].Value<string>() == "m" ? PoloniexAccountType.Margin : PoloniexAccountType.Spot;
+                    foreach (var account in (await GetAccounts()).Where(a => a.Type == wallet))
+                        OnAccountsChanged?.Invoke(account);
+                    break;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Reads the margin position of a pair after an own margin trade and reports it.
+        /// </summary>
+        private async Task RefreshPosition(string symbol)
+        {
+            var response = await PrivateRequest("getMarginPosition", ("currencyPair", symbol));
+            var position = response is JObject json ? ReadPosition(symbol, json) : null;
+            if (position != null)
+            {
+                PositionsCache[symbol] = position;
+                OnMarginPositionUpdate?.Invoke(position);
+            }
+            else if (PositionsCache.TryRemove(symbol, out var closed))
+            {
+                OnMarginPositionClose?.Invoke(closed);
+            }
+        }
+
+        #endregion
+
+        #region Requests
+
+        private JsonSerializer Serializer => JsonSerializer.Create(jsonSettings);
+
+        private async Task<T> PublicRequest<T>(string command, params (string Name, string Value)[] parameters)
+        {
+            var query = "command=" + command + string.Concat(parameters.Select(p => "&" + p.Name + "=" + Uri.EscapeDataString(p.Value)));
+            using var request = new HttpRequestMessage(HttpMethod.Get, RestUrl.TrimEnd('/') + "/public?" + query);
+            var response = await Send(request);
+            return response.ToObject<T>(Serializer);
+        }
+
+        private async Task<JToken> PrivateRequest(string command, params (string Name, string Value)[] parameters)
+        {
+            var body = "command=" + command + "&nonce=" + NextNonce() + string.Concat(parameters.Select(p => "&" + p.Name + "=" + Uri.EscapeDataString(p.Value)));
+            using var request = new HttpRequestMessage(HttpMethod.Post, RestUrl.TrimEnd('/') + "/tradingApi")
+            {
+                Content = new StringContent(body, Encoding.UTF8, "application/x-www-form-urlencoded"),
+            };
+            request.Headers.Add("Key", apiKey);
+            request.Headers.Add("Sign", Sign(body));
+            return await Send(request);
+        }
+
+        private async Task<JToken> Send(HttpRequestMessage request)
+        {
+            var watch = Stopwatch.StartNew();
+            using var response = await Http.SendAsync(request, PoloniexExtensions.ConnectionCancellationToken);
+            var text = await response.Content.ReadAsStringAsync();
+            RoundTripTime = watch.Elapsed;
+
+            JToken json;
+            try
+            {
+                json = JToken.Parse(text);
+            }
+            catch (JsonReaderException)
+            {
+                throw new PoloniexApiException($"{(int)response.StatusCode} {response.ReasonPhrase}");
+            }
+
+            if (json is JObject obj && obj["error"] != null)
+                throw new PoloniexApiException(obj.Value<string>("error"));
+            if (!response.IsSuccessStatusCode)
+                throw new PoloniexApiException($"{(int)response.StatusCode} {response.ReasonPhrase}");
+            return json;
+        }
+
+        private string NextNonce() => Interlocked.Increment(ref nonce).ToString(CultureInfo.InvariantCulture);
+
+        private string Sign(string text) =>
+            Convert.ToHexString(HMACSHA512.HashData(Encoding.UTF8.GetBytes(secretKey ?? string.Empty), Encoding.UTF8.GetBytes(text))).ToLowerInvariant();
+
+        private static string Int(int value) => value.ToString(CultureInfo.InvariantCulture);
+
+        private static string Num(double value) => value.ToString("0.########", CultureInfo.InvariantCulture);
+
+        private static DateTime ParseDate(string text) =>
+            DateTime.SpecifyKind(DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal), DateTimeKind.Utc);
+
+        #endregion
+    }
+
+    /// <summary>
+    /// An error the exchange answered.
+    /// </summary>
+    internal sealed class PoloniexApiException : Exception
+    {
+        public PoloniexApiException(string message)
+            : base(message)
+        {
+        }
+    }
+}

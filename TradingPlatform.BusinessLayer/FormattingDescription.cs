@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How a report cell's value is shown.</summary>
+public abstract class FormattingDescription
+{
+    public abstract string Format(object value);
+}

@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class HistoryAggregationTime
+{
+    /// <summary>The name under which HistoryMetadata.AllowedAggregations lists this aggregation.</summary>
+    public const string StaticName = HistoryAggregationIds.Time;
+}

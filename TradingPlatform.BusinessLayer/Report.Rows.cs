@@ -1,0 +1,11 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A report's table: its columns and its rows of cells.</summary>
+public partial class Report
+{
+    public List<ReportColumn> Columns { get; } = new();
+
+    public List<ReportRow> Rows { get; } = new();
+
+    public void AddColumn(string header, ComparingType comparingType = ComparingType.String) => this.Columns.Add(new ReportColumn(header, comparingType));
+}

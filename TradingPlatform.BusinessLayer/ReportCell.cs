@@ -1,0 +1,17 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A report cell: its value and how it is shown.</summary>
+public class ReportCell
+{
+    public ReportCell(object value, FormattingDescription formattingDescription)
+    {
+        this.Value = value;
+        this.FormattingDescription = formattingDescription;
+    }
+
+    public object Value { get; }
+
+    public FormattingDescription FormattingDescription { get; }
+
+    public string Text => this.FormattingDescription?.Format(this.Value) ?? Convert.ToString(this.Value, System.Globalization.CultureInfo.InvariantCulture);
+}

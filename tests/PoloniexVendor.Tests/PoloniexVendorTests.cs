@@ -1,0 +1,152 @@
+using TradingPlatform.BusinessLayer;
+
+namespace PoloniexVendor.Tests;
+
+[Collection(PoloniexCollection.Name)]
+public sealed class PoloniexVendorTests
+{
+    private readonly PoloniexFixture fixture;
+
+    public PoloniexVendorTests(PoloniexFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    [Fact]
+    public void Connects_ListsSymbolsAndAssets_WrongSecretRefusedWithTheExchangesMessage()
+    {
+        var symbols = fixture.Connection.BusinessObjects.Symbols;
+        var eth = symbols.Single(s => s.Id == "148");
+        Assert.Equal("ETH/BTC", eth.Name);
+        Assert.Equal(SymbolType.Crypto, eth.SymbolType);
+        Assert.Equal(3, symbols.Length);
+        Assert.Contains(fixture.Connection.BusinessObjects.Assets, a => a.Id == "267" && a.Name == "ETH");
+
+        var refused = BehindGuardPoloniexVendor.CreateConnection(fixture.Server.RestUrl, fixture.Server.StreamUrl, PoloniexFixture.ApiKey, "other-secret").Connect();
+        Assert.False(refused.Success);
+        Assert.Contains("Invalid API key/secret pair.", refused.Message);
+    }
+
+    [Fact]
+    public void SubscribedSymbolReceivesQuotesBookAndTradesOverTheStream()
+    {
+        var ltc = fixture.Connection.BusinessObjects.GetSymbol("50");
+        Quote quote = null;
+        Last last = null;
+        DOMQuote book = null;
+        Level2Quote level2 = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        LastHandler onLast = (_, l) => last = l;
+        Level2Handler onLevel2 = (_, l2, dom) =>
+        {
+            book ??= dom;
+            if (l2 != null)
+                level2 = l2;
+        };
+        ltc.NewQuote += onQuote;
+        ltc.NewLast += onLast;
+        ltc.NewLevel2 += onLevel2;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.SubscribersOf("BTC_LTC") > 0 && book != null && quote != null, "the subscription's book and first quote");
+            Assert.Equal((0.0019, 10d, 0.0021, 10d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+            Assert.Equal(0.0021, book.Asks.Single().Price);
+            Assert.Equal(0.0019, book.Bids.Single().Price);
+
+            fixture.Server.PublishBookChange("BTC_LTC", true, 0.00195, 7);
+            fixture.Server.PublishTrade("BTC_LTC", DateTime.UtcNow, true, 0.0021, 4);
+            fixture.WaitFor(() => quote.Bid == 0.00195 && last != null && level2 != null, "the book change and the trade");
+
+            Assert.Equal(7, quote.BidSize);
+            Assert.Equal((QuotePriceType.Bid, 0.00195, 7d), (level2.PriceType, level2.Price, level2.Size));
+            Assert.Equal((0.0021, 4d), (last.Price, last.Size));
+        }
+        finally
+        {
+            ltc.NewQuote -= onQuote;
+            ltc.NewLast -= onLast;
+            ltc.NewLevel2 -= onLevel2;
+        }
+    }
+
+    [Fact]
+    public void LoadsCandlesMinuteBarsFromTradesAndTicks()
+    {
+        var eth = fixture.Connection.BusinessObjects.GetSymbol("148");
+        var from = PoloniexFixture.HistoryStart;
+
+        var candles = eth.GetHistory(Period.MIN5, from, from.AddMinutes(20)).Cast<HistoryItemBar>().ToArray();
+        Assert.Equal(4, candles.Length);
+        Assert.Equal((from.AddMinutes(5), 0.051, 0.052, 11d), (candles[1].TimeLeft, Math.Round(candles[1].Open, 6), Math.Round(candles[1].Close, 6), candles[1].Volume));
+
+        var minutes = eth.GetHistory(Period.MIN1, from, from.AddMinutes(5)).Cast<HistoryItemBar>().ToArray();
+        Assert.Equal(2, minutes.Length);
+        Assert.Equal((from, 0.050, 0.052, 0.050, 0.052, 3d), (minutes[0].TimeLeft, minutes[0].Open, minutes[0].High, minutes[0].Low, minutes[0].Close, minutes[0].Volume));
+
+        var ticks = eth.GetHistory(new HistoryRequestParameters
+        {
+            Symbol = eth,
+            Aggregation = new HistoryAggregationTick(HistoryType.Last),
+            FromTime = from,
+            ToTime = from.AddMinutes(5)
+        }).Cast<HistoryItemLast>().ToArray();
+        Assert.Equal(new[] { 0.050, 0.052, 0.051 }, ticks.Select(t => t.Price).ToArray());
+        Assert.Equal(from.AddSeconds(40), ticks[1].TimeLeft);
+    }
+
+    [Fact]
+    public void AccountsAndBalances_PlacesAndCancelsALimitOrder()
+    {
+        var accounts = fixture.Connection.BusinessObjects.Accounts;
+        Assert.Equal(new[] { "EXCHANGE", "MARGIN" }, accounts.Select(a => a.Id).OrderBy(id => id).ToArray());
+        var balances = fixture.Connection.Vendor.GetCryptoAssetBalances(CancellationToken.None);
+        var btc = balances.Single(b => b.AssetId == "28");
+        Assert.Equal((1.5, 0.5, 2d, 2d, 80000d), (btc.AvailableBalance, btc.ReservedBalance, btc.TotalBalance, btc.TotalInBTC, btc.TotalInUSD));
+
+        var exchange = accounts.Single(a => a.Id == "EXCHANGE");
+        var eth = fixture.Connection.BusinessObjects.GetSymbol("148");
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = eth, Account = exchange, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 0.04, Quantity = 2, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
+        var order = Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id);
+        Assert.Equal((0.04, 2d, Side.Buy, "EXCHANGE"), (order.Price, order.TotalQuantity, order.Side, order.Account.Id));
+        Assert.False(fixture.Server.Orders[long.Parse(placed.OrderId)].Margin);
+
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the order to leave");
+        Assert.Equal("Canceled", fixture.Server.Orders[long.Parse(placed.OrderId)].Status);
+
+        // a second cancel is refused with the exchange's message
+        var again = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Failure, again.Status);
+        Assert.Contains("Invalid order number", again.Message);
+    }
+
+    [Fact]
+    public void FilledMarginOrderBecomesATradeAndAPosition()
+    {
+        var margin = fixture.Connection.BusinessObjects.GetAccount("MARGIN");
+        var eth = fixture.Connection.BusinessObjects.GetSymbol("148");
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = eth, Account = margin, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 0.05, Quantity = 3, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
+        Assert.True(fixture.Server.Orders[long.Parse(placed.OrderId)].Margin);
+
+        fixture.Server.Fill(long.Parse(placed.OrderId));
+        fixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId)
+            && Core.Instance.GetPositionById("BTC_ETH", fixture.Connection.Id) != null
+            && Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the trade, the position and the order's end");
+
+        var trade = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
+        Assert.Equal((0.05, 3d, Side.Buy, "MARGIN"), (trade.Price, trade.Quantity, trade.Side, trade.Account.Id));
+        var position = Core.Instance.GetPositionById("BTC_ETH", fixture.Connection.Id);
+        Assert.Equal((Side.Buy, 3d, 0.05, "148"), (position.Side, position.Quantity, position.OpenPrice, position.Symbol.Id));
+    }
+}
