@@ -17,5 +17,8 @@ public enum HistoryPlayerSpeed
     /// Process quotes all at once.
     /// </summary>
     NoDelay,
-    Fast
+    Fast,
+    Normal,
+    OnTick,
+    FastForward
 }

@@ -6,7 +6,7 @@ namespace TradingPlatform.BusinessLayer.Utils;
 /// The latest prices of asset pairs, to value one asset in another: directly (base in quote), by the inverse pair, or
 /// through one intermediate asset.
 /// </summary>
-public sealed class CrossRateCache
+public sealed partial class CrossRateCache
 {
     private readonly ConcurrentDictionary<(string from, string to), double> prices = new();
 

@@ -668,7 +668,7 @@ namespace ConsoleConnectVendor
                 // entries.
                 this.PushMessage(new MessageSymbolTypes()
                 {
-                    SymbolTypes = result.SymbolMessages.Select(x => x.SymbolType).ToArray()
+                    SymbolTypes = result.SymbolMessages.Select(x => x.SymbolType).ToList()
                 });
 
                 foreach (var account in result.AccountMessages)

@@ -258,7 +258,7 @@ namespace EmulatorVendor
                 this.historyStorage?.Save(new HistoryInterval()
                 {
                     Description = new HistoryDescription(q1.SymbolId, new HistoryAggregationTick(TradingPlatform.BusinessLayer.HistoryType.DOM_Quote)),
-                    History = new[]
+                    History = new List<IHistoryItem>
                     {
                         new HistoryItemTick()
                         {
@@ -296,7 +296,7 @@ namespace EmulatorVendor
                 this.historyStorage?.Save(new HistoryInterval()
                 {
                     Description = new HistoryDescription(q3.SymbolId, new HistoryAggregationTick(TradingPlatform.BusinessLayer.HistoryType.Last)),
-                    History = new[]
+                    History = new List<IHistoryItem>
                     {
                         new HistoryItemLast()
                         {
@@ -400,7 +400,10 @@ namespace EmulatorVendor
 
             var history = new List<HistoryRequestParameters> { requestParametersLocal };
 
-            result.AddRange(this.historyStorage?.Load(requestParametersLocal, out history)?.SelectMany(i => i.History) ?? new List<IHistoryItem>(0));
+            List<TradingPlatform.BusinessLayer.Utils.Interval<DateTime>> missingIntervals = null;
+            result.AddRange(this.historyStorage?.Load(requestParametersLocal, out missingIntervals)?.SelectMany(i => i.History) ?? new List<IHistoryItem>(0));
+            if (missingIntervals != null)
+                history = missingIntervals.Select(i => new HistoryRequestParameters(requestParametersLocal) { FromTime = i.From, ToTime = i.To }).ToList();
 
             var intervalsToRemove = new List<HistoryRequestParameters>();
             foreach (var parameters in history)

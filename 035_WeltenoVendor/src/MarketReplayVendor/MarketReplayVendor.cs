@@ -25,6 +25,7 @@ using HistoryAggregationTick = TradingPlatform.BusinessLayer.HistoryAggregationT
 using HistoryType = TradingPlatform.BusinessLayer.HistoryType;
 using HistoryItemLast = TradingPlatform.BusinessLayer.HistoryItemLast;
 using Task = System.Threading.Tasks.Task;
+using Serializer = ProtoBuf.Serializer;
 
 #endregion
 

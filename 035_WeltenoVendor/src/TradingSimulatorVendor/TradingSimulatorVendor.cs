@@ -3,7 +3,6 @@ using EmulatorBasedHelper;
 using EmulatorBasedHelper.CustomRequests;
 using TradingEmulator.TradingSimulationWithExternalSorce;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Exceptions;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Serialization;
 using TradingPlatform.BusinessLayer.Utils;
@@ -133,7 +132,7 @@ public sealed class TradingSimulatorVendor : TradeServerEmulatorVendorExternalQu
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, loggingLevel: LoggingLevel.High);
+                Core.Instance.Loggers.Log(ex, level: LoggingLevel.High);
             }
         }
 

@@ -77,7 +77,7 @@ namespace MarketReplayVendor.QuotesSaveManager
 						historyStorage.Save(new HistoryInterval()
 						{
 							Description = GetDescription(),
-							History = quotesToSave.ToArray(),
+							History = quotesToSave.ToList(),
 							Interval = new Interval<DateTime>(lastSavedQuoteDate, currentDatetime)
 						}, true);
 

@@ -1,0 +1,92 @@
+using System.Diagnostics;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+
+namespace BacktestVendors.Tests;
+
+/// <summary>The backtest console (Console.StarterNew of this output folder) started as a child process on 127.0.0.1.</summary>
+internal sealed class ConsoleProcess : IDisposable
+{
+    private readonly StringBuilder output = new();
+    public Process Process { get; }
+
+    public ConsoleProcess(params string[] args)
+    {
+        var info = new ProcessStartInfo("dotnet")
+        {
+            RedirectStandardOutput = true,
+            RedirectStandardError = true,
+            UseShellExecute = false,
+            WorkingDirectory = AppContext.BaseDirectory
+        };
+        info.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "Console.StarterNew.dll"));
+        foreach (var arg in args)
+            info.ArgumentList.Add(arg);
+
+        this.Process = Process.Start(info);
+        this.Process.OutputDataReceived += (_, e) => { lock (this.output) this.output.AppendLine(e.Data); };
+        this.Process.ErrorDataReceived += (_, e) => { lock (this.output) this.output.AppendLine(e.Data); };
+        this.Process.BeginOutputReadLine();
+        this.Process.BeginErrorReadLine();
+    }
+
+    public string Output
+    {
+        get { lock (this.output) return this.output.ToString(); }
+    }
+
+    /// <summary>Waits until the output holds the text at least that many times.</summary>
+    public bool WaitForOutput(string text, int times = 1, int timeoutMs = 60000)
+    {
+        var watch = Stopwatch.StartNew();
+        while (watch.ElapsedMilliseconds < timeoutMs)
+        {
+            bool exited = this.Process.HasExited;
+            if (this.Output.Split(text).Length > times)
+                return true;
+            if (exited)
+            {
+                this.Process.WaitForExit();
+                return this.Output.Split(text).Length > times;
+            }
+            Thread.Sleep(50);
+        }
+        return false;
+    }
+
+    /// <summary>
+    /// Starts the console on a free port of 127.0.0.1 and waits until it listens; a port that another process took
+    /// between the probe and the console's bind is given up for another one.
+    /// </summary>
+    public static ConsoleProcess StartListening(out int port)
+    {
+        for (int attempt = 0; ; attempt++)
+        {
+            port = FreePort();
+            var console = new ConsoleProcess("--address", "127.0.0.1", "--port", port.ToString());
+            if (console.WaitForOutput("Waiting for a connection...", timeoutMs: 60000))
+                return console;
+            string output = console.Output;
+            console.Dispose();
+            if (attempt == 2)
+                throw new InvalidOperationException("The console did not start listening: " + output);
+        }
+    }
+
+    private static int FreePort()
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 0);
+        listener.Start();
+        int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+        listener.Stop();
+        return port;
+    }
+
+    public void Dispose()
+    {
+        if (!this.Process.HasExited)
+            this.Process.Kill(true);
+        this.Process.Dispose();
+    }
+}
