@@ -7,6 +7,7 @@ using System.Threading;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer;
 using HyperliquidVendor.API;
+using 낣;
 
 namespace HyperliquidVendor
 {
@@ -400,7 +401,7 @@ namespace HyperliquidVendor
         /// </summary>
         /// <param name="symbolInfo">Symbol info for conversion.</param>
         /// <returns>Message symbol info.</returns>
-        protected virtual MessageSymbol Convert(HyperliquidSymbol symbolInfo)
+        protected virtual MessageSymbol Convert(Internal.HyperliquidSymbolInfo symbolInfo)
         {
             // The same conversion serves GetSymbols and SearchSymbols, where the result is cast to
             // MessageSymbolInfo.

@@ -12,8 +12,8 @@ using BinanceAPI.Clients.Business;
 using BinanceAPI.Clients.Models.ApiLimits;
 using BinanceAPI.QueryParams;
 
-using BinanceVendor.Configuration;
-using BinanceVendor.Infrastructure;
+using global::BinanceVendor.Configuration;
+using global::BinanceVendor.Infrastructure;
 
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
@@ -822,7 +822,7 @@ public class BinanceVendor : MultiVendor
 	private BinanceApiLimiter tradingApiLimiter;
 	private IBinanceTestConnectivityClient? testConnectivityClient;
 
-	private Context context;
+	private 낙.낙낱 context;
 	private BinanceVendorBase[] vendors;
 	private CancellationTokenSource? connectionCancellationSource;
 
@@ -1010,7 +1010,7 @@ public class BinanceVendor : MultiVendor
 		{
 			var timer = Stopwatch.StartNew();
 
-			TaskWaiter.Wait<object>(
+			낙.낙내.낿<object>(
 				this.testConnectivityClient.TestConnectivityAsync(
 					BinanceRequestPriority.RealTimeOrder,
 					this.context.ConnectionCancellation),
@@ -1033,7 +1033,7 @@ public class BinanceVendor : MultiVendor
 		result.State = PingEnum.Connected;
 		// The ping to the endpoint is measured separately from the API round trip, so the two
 		// times can differ.
-		result.PingTime = this.pingMeter?.MeasurePing();
+		result.PingTime = this.pingMeter?.MeasurePing() ?? TimeSpan.Zero;
 
 		return result;
 	}

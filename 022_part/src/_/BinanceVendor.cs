@@ -3,6 +3,7 @@ namespace 낙
     using System;
     using System.Runtime.Serialization;
     using System.Threading;
+    using TradingPlatform.BusinessLayer;
     using BinanceAPI.Clients.Business;
     using StreamConnectionManager.Models;
     using TradingPlatform.BusinessLayer.Integration;

@@ -79,7 +79,7 @@ namespace 낙
         public void Dispose()
         {
             Cache.Dispose();
-            Logger?.Dispose();
+            (Logger as IDisposable)?.Dispose();
         }
     }
 }

@@ -2,7 +2,7 @@ namespace HyperliquidVendor.Models;
 
 using System;
 using Newtonsoft.Json;
-using HyperliquidVendor.API.Websocket.Models;
+using global::HyperliquidVendor.API.Websocket.Models;
 
 /// <summary>
 /// Information about a fill of an order on Hyperliquid.

@@ -27,10 +27,10 @@ namespace 낣
 			{
 			case HyperliquidSymbolType.Spot:
 				// Casts to platform enum values by number; unknown types map to the default value.
-				result = (SymbolType)8;
+				result = SymbolType.Crypto;
 				break;
 			case HyperliquidSymbolType.Perpetual:
-				result = (SymbolType)16;
+				result = SymbolType.Swap;
 				break;
 			default:
 				result = default(SymbolType);

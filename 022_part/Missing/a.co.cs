@@ -1,0 +1,219 @@
+// Stands in for the part's hidden string table (class a.co), which is absent from the sources. Nothing is decoded:
+// each accessor returns a marker made from its own name.
+namespace a;
+
+internal static class co
+{
+    public static string 낒냌() => "{낒냌}";
+
+    public static string 낒냟() => "{낒냟}";
+
+    public static string 낒냧() => "{낒냧}";
+
+    public static string 낒냪() => "{낒냪}";
+
+    public static string 낒냷() => "{낒냷}";
+
+    public static string 낒넁() => "{낒넁}";
+
+    public static string 낒넏() => "{낒넏}";
+
+    public static string 낒넑() => "{낒넑}";
+
+    public static string 낓() => "{낓}";
+
+    public static string 낔() => "{낔}";
+
+    public static string 낕() => "{낕}";
+
+    public static string 낖() => "{낖}";
+
+    public static string 낗() => "{낗}";
+
+    public static string 낙() => "{낙}";
+
+    public static string 낚() => "{낚}";
+
+    public static string 낛() => "{낛}";
+
+    public static string 낟() => "{낟}";
+
+    public static string 날() => "{날}";
+
+    public static string 낡() => "{낡}";
+
+    public static string 낢() => "{낢}";
+
+    public static string 낥() => "{낥}";
+
+    public static string 낦() => "{낦}";
+
+    public static string 남() => "{남}";
+
+    public static string 낫() => "{낫}";
+
+    public static string 났() => "{났}";
+
+    public static string 낰() => "{낰}";
+
+    public static string 낲() => "{낲}";
+
+    public static string 낳() => "{낳}";
+
+    public static string 낵() => "{낵}";
+
+    public static string 낶() => "{낶}";
+
+    public static string 낸() => "{낸}";
+
+    public static string 낺() => "{낺}";
+
+    public static string 낻() => "{낻}";
+
+    public static string 낽() => "{낽}";
+
+    public static string 낾() => "{낾}";
+
+    public static string 냀() => "{냀}";
+
+    public static string 냁() => "{냁}";
+
+    public static string 냃() => "{냃}";
+
+    public static string 냄() => "{냄}";
+
+    public static string 냆() => "{냆}";
+
+    public static string 냇() => "{냇}";
+
+    public static string 냈() => "{냈}";
+
+    public static string 냉() => "{냉}";
+
+    public static string 냋() => "{냋}";
+
+    public static string 냍() => "{냍}";
+
+    public static string 냐() => "{냐}";
+
+    public static string 냒() => "{냒}";
+
+    public static string 냔() => "{냔}";
+
+    public static string 냕() => "{냕}";
+
+    public static string 냖() => "{냖}";
+
+    public static string 냗() => "{냗}";
+
+    public static string 냘() => "{냘}";
+
+    public static string 냚() => "{냚}";
+
+    public static string 냜() => "{냜}";
+
+    public static string 냝() => "{냝}";
+
+    public static string 냞() => "{냞}";
+
+    public static string 냟() => "{냟}";
+
+    public static string 냠() => "{냠}";
+
+    public static string 냡() => "{냡}";
+
+    public static string 냤() => "{냤}";
+
+    public static string 냦() => "{냦}";
+
+    public static string 냧() => "{냧}";
+
+    public static string 냨() => "{냨}";
+
+    public static string 냩() => "{냩}";
+
+    public static string 냪() => "{냪}";
+
+    public static string 냫() => "{냫}";
+
+    public static string 냮() => "{냮}";
+
+    public static string 냰() => "{냰}";
+
+    public static string 냱() => "{냱}";
+
+    public static string 냳() => "{냳}";
+
+    public static string 냴() => "{냴}";
+
+    public static string 냵() => "{냵}";
+
+    public static string 냸() => "{냸}";
+
+    public static string 냹() => "{냹}";
+
+    public static string 냺() => "{냺}";
+
+    public static string 냻() => "{냻}";
+
+    public static string 냼() => "{냼}";
+
+    public static string 냾() => "{냾}";
+
+    public static string 냿() => "{냿}";
+
+    public static string 넀() => "{넀}";
+
+    public static string 넁() => "{넁}";
+
+    public static string 넃() => "{넃}";
+
+    public static string 넄() => "{넄}";
+
+    public static string 넆() => "{넆}";
+
+    public static string 넇() => "{넇}";
+
+    public static string 넉() => "{넉}";
+
+    public static string 넊() => "{넊}";
+
+    public static string 넋() => "{넋}";
+
+    public static string 넌낛() => "{넌낛}";
+
+    public static string 넌낥() => "{넌낥}";
+
+    public static string 넌낳() => "{넌낳}";
+
+    public static string 넌낼() => "{넌낼}";
+
+    public static string 넌냈() => "{넌냈}";
+
+    public static string 넌냉() => "{넌냉}";
+
+    public static string 넌냍() => "{넌냍}";
+
+    public static string 넌냨() => "{넌냨}";
+
+    public static string 넌냫() => "{넌냫}";
+
+    public static string 넌냰() => "{넌냰}";
+
+    public static string 넌냹() => "{넌냹}";
+
+    public static string 넌냺() => "{넌냺}";
+
+    public static string 넌넀() => "{넌넀}";
+
+    public static string 넌넆() => "{넌넆}";
+
+    public static string 넌넉() => "{넌넉}";
+
+    public static string 넌넋() => "{넌넋}";
+
+    public static string 넏() => "{넏}";
+
+    public static string 넑() => "{넑}";
+
+}

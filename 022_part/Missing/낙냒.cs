@@ -1,0 +1,9 @@
+namespace 낙;
+
+/// <summary>The last level1 quote of a symbol (best bid and ask).</summary>
+internal class 낙냒
+{
+    public decimal Bid { get; set; }
+
+    public decimal Ask { get; set; }
+}

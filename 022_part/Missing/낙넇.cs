@@ -1,0 +1,9 @@
+namespace 낙;
+
+/// <summary>How level1 quotes are updated; the values are the ones the connection settings store (0, 1, 2).</summary>
+internal enum 낙넇
+{
+    낒냰넏 = 0,
+    낒낓 = 1,
+    낒냰냪 = 2,
+}

@@ -1,0 +1,219 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+using HyperliquidVendor;
+using HyperliquidVendor.Internal;
+using Newtonsoft.Json.Linq;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace 냯
+{
+	/// <summary>
+	/// Trading-mode client: the info-mode client plus the wallet's account (clearinghouseState), its open orders
+	/// (frontendOpenOrders) and signed actions (order, cancel) posted to {rest}exchange.
+	/// </summary>
+	internal class 냯냭 : 낣.낣낹
+	{
+		private long lastNonce;
+
+		public string User => Settings.User;
+
+		public bool IsMainnet { get; }
+
+		public 냯냭(낣.낣냓 settings) : base(settings)
+		{
+			IsMainnet = settings.IsMainnet;
+		}
+
+		/// <summary>
+		/// Connects as the info-mode client, then reads the wallet's account: a wallet the exchange does not know fails the
+		/// connect with the exchange's answer.
+		/// </summary>
+		public override bool Connect(IProgress<string> progress, CancellationToken ct, out string errorMessage)
+		{
+			if (!base.Connect(progress, ct, out errorMessage))
+				return false;
+			return GetAccountState(ct, out errorMessage) != null;
+		}
+
+		public HyperliquidClearinghouseState GetAccountState(CancellationToken ct, out string error)
+			=> PostInfo(new { type = "clearinghouseState", user = User }, ct, out error)?.ToObject<HyperliquidClearinghouseState>();
+
+		public HyperliquidOpenOrder[] GetOpenOrders(CancellationToken ct, out string error)
+			=> PostInfo(new { type = "frontendOpenOrders", user = User }, ct, out error)?.ToObject<HyperliquidOpenOrder[]>() ?? Array.Empty<HyperliquidOpenOrder>();
+
+		/// <summary>
+		/// One limit order: asset index, side, price and size as exchange decimal strings, reduce-only flag and time in force.
+		/// </summary>
+		public JToken PlaceOrder(int asset, bool isBuy, double price, double size, string tif, bool reduceOnly, out string error)
+		{
+			var order = new Dictionary<string, object>
+			{
+				{ "a", asset },
+				{ "b", isBuy },
+				{ "p", 낣.HyperliquidConverter.FormatValue(price) },
+				{ "s", 낣.HyperliquidConverter.FormatAmount(size) },
+				{ "r", reduceOnly },
+				{ "t", new Dictionary<string, object> { { "limit", new Dictionary<string, object> { { "tif", tif } } } } }
+			};
+			var action = new Dictionary<string, object>
+			{
+				{ "type", "order" },
+				{ "orders", new[] { order } },
+				{ "grouping", "na" }
+			};
+			return SendAction(action, out error);
+		}
+
+		public JToken CancelOrder(int asset, long orderId, out string error)
+		{
+			var action = new Dictionary<string, object>
+			{
+				{ "type", "cancel" },
+				{ "cancels", new[] { new Dictionary<string, object> { { "a", asset }, { "o", orderId } } } }
+			};
+			return SendAction(action, out error);
+		}
+
+		/// <summary>
+		/// Signs the action with the wallet's key and posts it; the nonce is the time in milliseconds, kept increasing.
+		/// An answer whose status is not "ok" is an error with the exchange's text.
+		/// </summary>
+		private JToken SendAction(Dictionary<string, object> action, out string error)
+		{
+			long now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+			long nonce;
+			lock (this)
+				nonce = lastNonce = Math.Max(now, lastNonce + 1);
+
+			var signature = Converters.AccountSign.SignUserSignedAction(Settings.SecretKey, action, nonce, null, IsMainnet);
+			var text = Post("exchange", new Dictionary<string, object> { { "action", action }, { "nonce", nonce }, { "signature", signature } }, CancellationToken.None, out error);
+			if (text == null)
+				return null;
+			var reply = JToken.Parse(text);
+			if ((string)reply["status"] != "ok")
+			{
+				error = reply["response"]?.ToString() ?? text;
+				return null;
+			}
+			return reply["response"]?["data"];
+		}
+	}
+
+	/// <summary>
+	/// Trading-mode vendor: market data as in Info mode, plus the wallet's account, positions, open orders, and placing
+	/// and cancelling limit orders.
+	/// </summary>
+	internal class 냯너 : 낣.낣내
+	{
+		private readonly 냯냭 client;
+
+		public 냯너(냯냭 client) : base(client)
+		{
+			this.client = client;
+		}
+
+		public override IList<MessageAccount> GetAccounts(CancellationToken token)
+		{
+			var state = client.GetAccountState(token, out var error);
+			if (state == null)
+			{
+				PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
+				return new List<MessageAccount>();
+			}
+			return new List<MessageAccount>
+			{
+				new MessageAccount
+				{
+					AccountId = client.User,
+					AccountName = client.User,
+					AssetId = 낣.HyperliquidConstants.QuoteAsset,
+					Balance = state.MarginSummary?.AccountValue ?? 0d
+				}
+			};
+		}
+
+		public override IList<MessageOpenPosition> GetPositions(CancellationToken token)
+		{
+			var state = client.GetAccountState(token, out _);
+			return (state?.AssetPositions ?? Array.Empty<HyperliquidAssetPosition>())
+				.Select(p => p.Position)
+				.Where(p => p != null && p.Size != 0)
+				.Select(p => new MessageOpenPosition(p.SymbolName)
+				{
+					PositionId = p.SymbolName,
+					AccountId = client.User,
+					Side = p.Size > 0 ? Side.Buy : Side.Sell,
+					Quantity = Math.Abs(p.Size),
+					OpenPrice = p.EntryPrice,
+					LiquidationPrice = p.LiquidationPrice
+				})
+				.ToList();
+		}
+
+		public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
+			=> client.GetOpenOrders(token, out _).Select(ToMessage).ToList();
+
+		private MessageOpenOrder ToMessage(HyperliquidOpenOrder order)
+		{
+			var symbolId = client.SymbolProvider.TryGetSymbolFromName(order.SymbolName, out var symbol) ? symbol.Id : order.SymbolName;
+			return new MessageOpenOrder(symbolId)
+			{
+				OrderId = order.Oid.ToString(),
+				AccountId = client.User,
+				OrderTypeId = OrderType.Limit,
+				Side = order.Side == "B" ? Side.Buy : Side.Sell,
+				Price = order.LimitPx,
+				TotalQuantity = order.OrigSz,
+				FilledQuantity = order.OrigSz - order.Sz,
+				TimeInForce = order.Tif == "Ioc" ? TimeInForce.IOC : TimeInForce.GTC,
+				Status = order.OrigSz > order.Sz ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
+				LastUpdateTime = order.Time
+			};
+		}
+
+		/// <summary>
+		/// Places a limit order (GTC, or IOC when asked); the answer's first status gives the order id (resting or
+		/// filled) or the exchange's error.
+		/// </summary>
+		public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+		{
+			if (!client.SymbolProvider.TryGetSymbolFromId(parameters.SymbolId, out var symbol))
+				return TradingOperationResult.CreateError(parameters.RequestId, "Unknown symbol " + parameters.SymbolId);
+			if (double.IsNaN(parameters.Price))
+				return TradingOperationResult.CreateError(parameters.RequestId, "A limit price is required");
+
+			var tif = parameters.TimeInForce == TimeInForce.IOC ? "Ioc" : "Gtc";
+			var data = client.PlaceOrder(symbol.Index, parameters.Side == Side.Buy, parameters.Price, parameters.Quantity, tif, false, out var error);
+			var status = data?["statuses"]?.FirstOrDefault();
+			if (status == null)
+				return TradingOperationResult.CreateError(parameters.RequestId, error ?? "No order status in the answer");
+			var oid = status["resting"]?["oid"] ?? status["filled"]?["oid"];
+			if (oid == null)
+				return TradingOperationResult.CreateError(parameters.RequestId, (string)status["error"] ?? status.ToString());
+
+			foreach (var order in client.GetOpenOrders(CancellationToken.None, out _).Where(o => o.Oid == (long)oid))
+				PushMessage(ToMessage(order));
+			return TradingOperationResult.CreateSuccess(parameters.RequestId, oid.ToString());
+		}
+
+		public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+		{
+			var symbolId = parameters.Order?.Symbol?.Id;
+			if (symbolId == null || !client.SymbolProvider.TryGetSymbolFromId(symbolId, out var symbol))
+				return TradingOperationResult.CreateError(parameters.RequestId, "Unknown symbol " + symbolId);
+			if (!long.TryParse(parameters.OrderId, out var orderId))
+				return TradingOperationResult.CreateError(parameters.RequestId, "Unknown order " + parameters.OrderId);
+
+			var data = client.CancelOrder(symbol.Index, orderId, out var error);
+			var status = data?["statuses"]?.FirstOrDefault();
+			if (status == null || status.Type != JTokenType.String || (string)status != "success")
+				return TradingOperationResult.CreateError(parameters.RequestId, error ?? (string)status?["error"] ?? status?.ToString());
+
+			PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
+			return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+		}
+	}
+}

@@ -1,0 +1,299 @@
+// Stands in for: the Hyperliquid DEX API (POST /info, POST /exchange and the WebSocket at /ws), for the 033 vendor's
+// tests; built on stubs/ExchangeServers' LocalServer (127.0.0.1, free port).
+// /info answers metaAndAssetCtxs and spotMetaAndAssetCtxs (the coins and pairs added to it), candleSnapshot (the
+// candles added, by coin, interval and time range), clearinghouseState (the wallet's account value and positions) and
+// frontendOpenOrders (the orders resting here). /exchange takes signed actions ("order" with limit orders, "cancel"):
+// the signer is recovered from the EIP-712 Agent signature over the Keccak hash of the MessagePack-packed action, the
+// nonce and a zero vault byte, and must be the wallet; orders rest here until cancelled. The stream answers ping and
+// subscribe/unsubscribe (trades, l2Book per coin) and pushes what the tests publish to the subscribed sessions.
+using System.Globalization;
+using System.Text;
+using System.Text.Json.Nodes;
+using ExchangeServers;
+using Nethereum.Hex.HexConvertors.Extensions;
+using Nethereum.Signer;
+using Nethereum.Util;
+
+namespace HyperliquidServer;
+
+public class HyperliquidTestServer : LocalServer
+{
+    private const string SUBSCRIPTIONS = "subscriptions";
+    private readonly object locker = new();
+    private readonly List<(string Name, int SzDecimals, int MaxLeverage, double Mid)> perps = new();
+    private readonly List<(string Name, int Index, int SzDecimals)> tokens = new();
+    private readonly List<(string Name, int Base, int Quote, double Mid)> pairs = new();
+    private readonly List<(string Coin, string Interval, long Time, double O, double H, double L, double C, double V)> candles = new();
+    private readonly Dictionary<long, JsonObject> orders = new();
+    private readonly List<(string Coin, double Size, double EntryPrice)> positions = new();
+    private long nextOrderId = 5000;
+
+    public HyperliquidTestServer(string wallet, double accountValue, bool mainnet = true)
+    {
+        Wallet = wallet;
+        AccountValue = accountValue;
+        Mainnet = mainnet;
+    }
+
+    public string Wallet { get; }
+    public double AccountValue { get; set; }
+    public bool Mainnet { get; }
+
+    /// <summary>The REST base (routes are appended to it: "info", "exchange") and the stream address.</summary>
+    public string RestUrl => HttpUrl + "/";
+    public string StreamUrl => WsUrl("/ws");
+
+    public int OrderCount { get { lock (locker) return orders.Count; } }
+
+    public void AddPerpetual(string name, int szDecimals, int maxLeverage, double mid) { lock (locker) perps.Add((name, szDecimals, maxLeverage, mid)); }
+    public void AddToken(string name, int index, int szDecimals) { lock (locker) tokens.Add((name, index, szDecimals)); }
+    public void AddPair(string name, int baseToken, int quoteToken, double mid) { lock (locker) pairs.Add((name, baseToken, quoteToken, mid)); }
+    public void AddCandle(string coin, string interval, DateTime time, double o, double h, double l, double c, double v)
+    {
+        lock (locker)
+            candles.Add((coin, interval, new DateTimeOffset(time).ToUnixTimeMilliseconds(), o, h, l, c, v));
+    }
+    public void AddPosition(string coin, double size, double entryPrice) { lock (locker) positions.Add((coin, size, entryPrice)); }
+
+    private static string N(double v) => v.ToString(CultureInfo.InvariantCulture);
+
+    protected override HttpResponseData OnHttp(HttpRequestData request)
+    {
+        if (request.Method != "POST")
+            return new(405, "{}");
+        JsonObject body;
+        try { body = JsonNode.Parse(request.Body)?.AsObject(); }
+        catch (Exception) { return new(400, "Failed to deserialize the JSON body"); }
+        if (body == null)
+            return new(400, "Failed to deserialize the JSON body");
+        lock (locker)
+        {
+            return request.Path.TrimEnd('/') switch
+            {
+                "/info" => Info(body),
+                "/exchange" => Exchange(body),
+                _ => new(404, "{}")
+            };
+        }
+    }
+
+    private HttpResponseData Info(JsonObject body)
+    {
+        switch ((string)body["type"])
+        {
+            case "metaAndAssetCtxs":
+                return Json(new JsonArray(
+                    new JsonObject { ["universe"] = new JsonArray(perps.Select(p => (JsonNode)new JsonObject { ["name"] = p.Name, ["szDecimals"] = p.SzDecimals, ["maxLeverage"] = p.MaxLeverage }).ToArray()) },
+                    new JsonArray(perps.Select(p => (JsonNode)new JsonObject { ["midPx"] = N(p.Mid), ["markPx"] = N(p.Mid), ["funding"] = "0.0000125" }).ToArray())));
+            case "spotMetaAndAssetCtxs":
+                return Json(new JsonArray(
+                    new JsonObject
+                    {
+                        ["tokens"] = new JsonArray(tokens.Select(t => (JsonNode)new JsonObject { ["name"] = t.Name, ["index"] = t.Index, ["szDecimals"] = t.SzDecimals, ["weiDecimals"] = 8 }).ToArray()),
+                        ["universe"] = new JsonArray(pairs.Select((p, i) => (JsonNode)new JsonObject { ["name"] = p.Name, ["tokens"] = new JsonArray(p.Base, p.Quote), ["index"] = i }).ToArray())
+                    },
+                    new JsonArray(pairs.Select(p => (JsonNode)new JsonObject { ["midPx"] = N(p.Mid), ["markPx"] = N(p.Mid) }).ToArray())));
+            case "candleSnapshot":
+                var req = body["req"];
+                string coin = (string)req?["coin"], interval = (string)req?["interval"];
+                long start = (long?)req?["startTime"] ?? 0, end = (long?)req?["endTime"] ?? long.MaxValue;
+                if (!perps.Any(p => p.Name == coin) && !pairs.Any(p => p.Name == coin))
+                    return new(500, "null");
+                return Json(new JsonArray(candles.Where(c => c.Coin == coin && c.Interval == interval && c.Time >= start && c.Time <= end)
+                    .Select(c => (JsonNode)new JsonObject { ["t"] = c.Time, ["s"] = c.Coin, ["i"] = c.Interval, ["o"] = N(c.O), ["h"] = N(c.H), ["l"] = N(c.L), ["c"] = N(c.C), ["v"] = N(c.V) }).ToArray()));
+            case "clearinghouseState":
+                if (!string.Equals((string)body["user"], Wallet, StringComparison.OrdinalIgnoreCase))
+                    return new(422, "Failed to deserialize the JSON body into the target type");
+                return Json(new JsonObject
+                {
+                    ["marginSummary"] = new JsonObject { ["accountValue"] = N(AccountValue), ["totalMarginUsed"] = "0.0" },
+                    ["withdrawable"] = N(AccountValue),
+                    ["assetPositions"] = new JsonArray(positions.Select(p => (JsonNode)new JsonObject
+                    {
+                        ["type"] = "oneWay",
+                        ["position"] = new JsonObject { ["coin"] = p.Coin, ["szi"] = N(p.Size), ["entryPx"] = N(p.EntryPrice), ["unrealizedPnl"] = "0.0", ["liquidationPx"] = null, ["leverage"] = new JsonObject { ["type"] = "cross", ["value"] = 10 } }
+                    }).ToArray()),
+                    ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+                });
+            case "frontendOpenOrders":
+                return Json(new JsonArray(orders.Values.Select(o => o.DeepClone()).ToArray()));
+            default:
+                return new(422, "Failed to deserialize the JSON body into the target type");
+        }
+    }
+
+    private HttpResponseData Exchange(JsonObject body)
+    {
+        var action = body["action"]?.AsObject();
+        long nonce = (long?)body["nonce"] ?? 0;
+        var signature = body["signature"];
+        if (action == null || signature == null)
+            return new(422, "Failed to deserialize the JSON body into the target type");
+
+        string signer;
+        try { signer = RecoverSigner(action, nonce, signature); }
+        catch (Exception ex) { return Err("Invalid signature: " + ex.Message); }
+        if (!string.Equals(signer, Wallet, StringComparison.OrdinalIgnoreCase))
+            return Err($"User or API Wallet {signer.ToLowerInvariant()} does not exist.");
+
+        var statuses = new JsonArray();
+        switch ((string)action["type"])
+        {
+            case "order":
+                foreach (var order in action["orders"]?.AsArray() ?? new JsonArray())
+                {
+                    int asset = (int)order["a"];
+                    var coin = asset >= 10000 ? (asset - 10000 < pairs.Count ? pairs[asset - 10000].Name : null) : (asset < perps.Count ? perps[asset].Name : null);
+                    if (coin == null)
+                    {
+                        statuses.Add(new JsonObject { ["error"] = "Invalid asset." });
+                        continue;
+                    }
+                    var tif = (string)order["t"]?["limit"]?["tif"];
+                    if (tif == "Ioc")
+                    {
+                        statuses.Add(new JsonObject { ["error"] = "Order could not immediately match against any resting orders." });
+                        continue;
+                    }
+                    var oid = nextOrderId++;
+                    orders[oid] = new JsonObject
+                    {
+                        ["coin"] = coin, ["side"] = (bool)order["b"] ? "B" : "A", ["limitPx"] = (string)order["p"], ["sz"] = (string)order["s"], ["origSz"] = (string)order["s"],
+                        ["oid"] = oid, ["timestamp"] = nonce, ["orderType"] = "Limit", ["tif"] = tif, ["reduceOnly"] = (bool)order["r"], ["isTrigger"] = false, ["triggerPx"] = "0.0"
+                    };
+                    statuses.Add(new JsonObject { ["resting"] = new JsonObject { ["oid"] = oid } });
+                }
+                return Ok("order", statuses);
+            case "cancel":
+                foreach (var cancel in action["cancels"]?.AsArray() ?? new JsonArray())
+                {
+                    if (orders.Remove((long)cancel["o"]))
+                        statuses.Add("success");
+                    else
+                        statuses.Add(new JsonObject { ["error"] = "Order was never placed, already canceled, or filled." });
+                }
+                return Ok("cancel", statuses);
+            default:
+                return Err("Unknown action");
+        }
+    }
+
+    private static HttpResponseData Json(JsonNode node) => new(200, node.ToJsonString());
+    private static HttpResponseData Err(string text) => Json(new JsonObject { ["status"] = "err", ["response"] = text });
+    private static HttpResponseData Ok(string type, JsonArray statuses)
+        => Json(new JsonObject { ["status"] = "ok", ["response"] = new JsonObject { ["type"] = type, ["data"] = new JsonObject { ["statuses"] = statuses } } });
+
+    #region Signature check
+
+    private string RecoverSigner(JsonObject action, long nonce, JsonNode signature)
+    {
+        var keccak = Sha3Keccack.Current;
+        using var packed = new MemoryStream();
+        Pack(packed, action);
+        packed.Write(BitConverter.GetBytes(nonce).Reverse().ToArray());
+        packed.WriteByte(0);
+        var connectionId = keccak.CalculateHash(packed.ToArray());
+
+        byte[] H(string s) => keccak.CalculateHash(Encoding.UTF8.GetBytes(s));
+        var chain = new byte[32];
+        chain[30] = 1337 >> 8;
+        chain[31] = 1337 & 0xff;
+        var domain = keccak.CalculateHash(H("EIP712Domain(string name,string version,uint256 chainId,address verifyingContract)").Concat(H("Exchange")).Concat(H("1")).Concat(chain).Concat(new byte[32]).ToArray());
+        var agent = keccak.CalculateHash(H("Agent(string source,bytes32 connectionId)").Concat(H(Mainnet ? "a" : "b")).Concat(connectionId).ToArray());
+        var digest = keccak.CalculateHash(new byte[] { 0x19, 0x01 }.Concat(domain).Concat(agent).ToArray());
+
+        var sig = EthECDSASignatureFactory.FromComponents(((string)signature["r"]).HexToByteArray(), ((string)signature["s"]).HexToByteArray(), (byte)(int)signature["v"]);
+        return EthECKey.RecoverFromSignature(sig, digest).GetPublicAddress();
+    }
+
+    /// <summary>MessagePack of a JSON value, keys in the order they were sent.</summary>
+    private static void Pack(Stream s, JsonNode node)
+    {
+        void Big(ulong v, int size) { for (int i = size - 1; i >= 0; i--) s.WriteByte((byte)(v >> (8 * i))); }
+        void Header(int count, int fix, byte code16) { if (count < 16) s.WriteByte((byte)(fix | count)); else { s.WriteByte(code16); Big((ulong)count, 2); } }
+        switch (node)
+        {
+            case null: s.WriteByte(0xc0); break;
+            case JsonObject o:
+                Header(o.Count, 0x80, 0xde);
+                foreach (var (key, value) in o) { Pack(s, JsonValue.Create(key)); Pack(s, value); }
+                break;
+            case JsonArray a:
+                Header(a.Count, 0x90, 0xdc);
+                foreach (var item in a) Pack(s, item);
+                break;
+            case JsonValue v when v.TryGetValue(out bool b): s.WriteByte(b ? (byte)0xc3 : (byte)0xc2); break;
+            case JsonValue v when v.TryGetValue(out string text):
+                var bytes = Encoding.UTF8.GetBytes(text);
+                if (bytes.Length < 32) s.WriteByte((byte)(0xa0 | bytes.Length));
+                else if (bytes.Length < 256) { s.WriteByte(0xd9); s.WriteByte((byte)bytes.Length); }
+                else { s.WriteByte(0xda); Big((ulong)bytes.Length, 2); }
+                s.Write(bytes);
+                break;
+            case JsonValue v when v.TryGetValue(out long n):
+                if (n >= 0 && n < 128) s.WriteByte((byte)n);
+                else if (n < 0 && n >= -32) s.WriteByte((byte)(sbyte)n);
+                else if (n >= 0 && n <= byte.MaxValue) { s.WriteByte(0xcc); s.WriteByte((byte)n); }
+                else if (n >= 0 && n <= ushort.MaxValue) { s.WriteByte(0xcd); Big((ulong)n, 2); }
+                else if (n >= 0 && n <= uint.MaxValue) { s.WriteByte(0xce); Big((ulong)n, 4); }
+                else if (n >= 0) { s.WriteByte(0xcf); Big((ulong)n, 8); }
+                else { s.WriteByte(0xd3); Big((ulong)n, 8); }
+                break;
+            default: throw new NotSupportedException("value " + node.ToJsonString());
+        }
+    }
+
+    #endregion
+
+    #region Stream
+
+    protected override void OnMessage(WebSocketSession session, string text)
+    {
+        JsonNode message;
+        try { message = JsonNode.Parse(text); }
+        catch (Exception) { return; }
+        var subscriptions = (HashSet<string>)session.State.GetOrAdd(SUBSCRIPTIONS, _ => new HashSet<string>());
+        switch ((string)message?["method"])
+        {
+            case "ping":
+                session.Send("{\"channel\":\"pong\"}");
+                break;
+            case "subscribe":
+            case "unsubscribe":
+                var sub = message["subscription"];
+                var key = (string)sub?["type"] + ":" + (string)sub?["coin"];
+                lock (subscriptions)
+                {
+                    if ((string)message["method"] == "subscribe") subscriptions.Add(key);
+                    else subscriptions.Remove(key);
+                }
+                session.Send(new JsonObject { ["channel"] = "subscriptionResponse", ["data"] = new JsonObject { ["method"] = (string)message["method"], ["subscription"] = sub?.DeepClone() } }.ToJsonString());
+                break;
+        }
+    }
+
+    public bool IsSubscribed(string type, string coin)
+        => Sessions.Any(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && ((HashSet<string>)v).Contains(type + ":" + coin));
+
+    private void Publish(string type, string coin, JsonNode data)
+    {
+        var text = new JsonObject { ["channel"] = type, ["data"] = data }.ToJsonString();
+        foreach (var session in Sessions.Where(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && ((HashSet<string>)v).Contains(type + ":" + coin)))
+            session.Send(text);
+    }
+
+    public void PublishTrade(string coin, double price, double size, bool buyAggressor, DateTime time)
+        => Publish("trades", coin, new JsonArray(new JsonObject
+        {
+            ["coin"] = coin, ["side"] = buyAggressor ? "B" : "A", ["px"] = N(price), ["sz"] = N(size), ["time"] = new DateTimeOffset(time).ToUnixTimeMilliseconds(),
+            ["hash"] = "0x0", ["tid"] = 1, ["users"] = new JsonArray("0xbuyer", "0xseller")
+        }));
+
+    public void PublishBook(string coin, DateTime time, (double Price, double Size, int Orders)[] bids, (double Price, double Size, int Orders)[] asks)
+    {
+        JsonArray Side((double Price, double Size, int Orders)[] levels) => new(levels.Select(l => (JsonNode)new JsonObject { ["px"] = N(l.Price), ["sz"] = N(l.Size), ["n"] = l.Orders }).ToArray());
+        Publish("l2Book", coin, new JsonObject { ["coin"] = coin, ["time"] = new DateTimeOffset(time).ToUnixTimeMilliseconds(), ["levels"] = new JsonArray(Side(bids), Side(asks)) });
+    }
+
+    #endregion
+}
