@@ -9,6 +9,7 @@ namespace KuCoinVendor
     using System.Threading;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
+    using TradingPlatform.BusinessLayer.Utils;
     using PnLCalcualtionSource = API.KuCoinPnLCalcualtionSource;
 
     public class KuCoinVendor : Vendor
@@ -54,18 +55,18 @@ namespace KuCoinVendor
                 GetConnectionParameters = () =>
                 {
                     var connectionTypeSpot = new SelectItem(
-                        name: Strings.Spot,
-                        value: Strings.Spot);
+                        Strings.Spot,
+                        Strings.Spot);
                     var connectionTypeDerivatives = new SelectItem(
-                        name: Strings.Derivatives,
-                        value: Strings.Derivatives);
+                        Strings.Derivatives,
+                        Strings.Derivatives);
 
                     // The credential fields are enabled only while the connection radio holds the
                     // Derivatives item. The Spot choice therefore never asks for a key, secret or
                     // passphrase.
                     var derivativesCondition = new SettingItemRelationEnability(
-                        sourceId: Vendor.CONNECTION,
-                        controlValues: new object[] { connectionTypeDerivatives });
+                        Vendor.CONNECTION,
+                        new object[] { connectionTypeDerivatives });
 
                     // Separator groups bundle the spot and margin switches under one heading, and
                     // the futures switch and PnL selector under another. The numbers 100 and 200
@@ -76,54 +77,54 @@ namespace KuCoinVendor
                     return new List<SettingItem>()
                     {
                         new SettingItemGroup(
-                            name: Strings.Credentials,
-                            items: new List<SettingItem>()
+                            Strings.Credentials,
+                            new List<SettingItem>()
                             {
                                 new SettingItemRadioLocalized(
-                                    id: Vendor.CONNECTION,
-                                    value: connectionTypeSpot,
-                                    items: new List<SelectItem>()
+                                    Vendor.CONNECTION,
+                                    connectionTypeSpot,
+                                    new List<SelectItem>()
                                     {
                                         connectionTypeSpot,
                                         connectionTypeDerivatives
                                     },
-                                    sortIndex: 0),
+                                    0),
                                 new SettingItemString(
-                                    id: Strings.ApiKey,
-                                    value: string.Empty,
-                                    sortIndex: 0)
+                                    Strings.ApiKey,
+                                    string.Empty,
+                                    0)
                                 {
                                     Text = loc.key($"{Strings.ApiKey}:"),
                                     Relation = derivativesCondition
                                 },
                                 new SettingItemPassword(
-                                    id: Strings.Secret,
-                                    value: new PasswordHolder(Strings.Char, true, Strings.Char),
-                                    sortIndex: 0)
+                                    Strings.Secret,
+                                    new PasswordHolder(Strings.Char, true, Strings.Char),
+                                    0)
                                 {
                                     Text = loc.key($"{Strings.Secret}:"),
                                     Relation = derivativesCondition
                                 },
 
                                 new SettingItemPassword(
-                                    id: Strings.Passphrase,
-                                    value: new PasswordHolder(Strings.Char, true, Strings.Char),
-                                    sortIndex: 0)
+                                    Strings.Passphrase,
+                                    new PasswordHolder(Strings.Char, true, Strings.Char),
+                                    0)
                                 {
                                     Text = loc.key($"{Strings.Passphrase}:"),
                                     Relation = derivativesCondition
                                 }
                             },
-                            sortIndex: 0),
+                            0),
 
                         new SettingItemGroup(
-                            name: Strings.TradingData,
-                            items: new List<SettingItem>()
+                            Strings.TradingData,
+                            new List<SettingItem>()
                             {
                                 new SettingItemBooleanSwitcher(
-                                    id: Strings.SpotUrl,
-                                    value: true,
-                                    sortIndex: 0)
+                                    Strings.SpotUrl,
+                                    true,
+                                    0)
                                 {
                                     // Defaults to true, as do the margin and futures switches.
                                     // Connect also treats a missing switch item as true, so old
@@ -132,20 +133,20 @@ namespace KuCoinVendor
                                     SeparatorGroup = credsGroup
                                 },
                                 new SettingItemBooleanSwitcher(
-                                    id: Strings.MarginUrl,
-                                    value: true,
-                                    sortIndex: 0)
+                                    Strings.MarginUrl,
+                                    true,
+                                    0)
                                 {
                                     SeparatorGroup = credsGroup,
                                     Text = loc._(Strings.MarginTradingData),
                                     Relation = new SettingItemRelationVisibility(
-                                        sourceId: Strings.SpotUrl,
-                                        controlValues: new object[] { true })
+                                        Strings.SpotUrl,
+                                        new object[] { true })
                                 },
                                 new SettingItemBooleanSwitcher(
-                                    id: Strings.FutUrl,
-                                    value: true,
-                                    sortIndex: 0)
+                                    Strings.FutUrl,
+                                    true,
+                                    0)
                                 {
                                     Text = loc._(Strings.FutureDerivatives),
                                     SeparatorGroup = tradingDataGroup

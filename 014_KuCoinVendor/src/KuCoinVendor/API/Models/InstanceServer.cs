@@ -1,4 +1,4 @@
-using KuCoinVendor.Strings;
+using StringTable = KuCoinVendor.Strings.StringTable;
 using Newtonsoft.Json;
 namespace KuCoinVendor.Api.Models
 {

@@ -2,7 +2,7 @@ using Newtonsoft.Json;
 
 namespace KuCoinVendor.API.SpotExchange.Data
 {
-    using KuCoinVendor.API.SpotExchange.Models;
+    using global::KuCoinVendor.API.SpotExchange.Models;
 
     /// <summary>
     /// Response envelope: code and msg come from Error and the payload goes in Data, which stays

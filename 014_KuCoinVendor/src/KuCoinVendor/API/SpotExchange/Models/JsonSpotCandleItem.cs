@@ -3,7 +3,7 @@ using Newtonsoft.Json;
 
 namespace KuCoinVendor.API.SpotExchange.Models
 {
-    using KuCoinVendor.API.SpotExchange.Data;
+    using global::KuCoinVendor.API.SpotExchange.Data;
     using System.Collections.Generic;
 
     /// <summary>

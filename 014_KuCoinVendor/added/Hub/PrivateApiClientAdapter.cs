@@ -1,0 +1,151 @@
+namespace KuCoinVendor.Hub
+{
+    using System;
+    using System.Collections.Concurrent;
+    using System.Collections.Generic;
+    using System.Globalization;
+    using System.Linq;
+    using System.Threading;
+    using global::KuCoinVendor.API.SpotExchange.Models;
+    using Account = global::KuCoinVendor.API.SpotExchange.Models.Account;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Integration;
+
+    /// <summary>
+    /// The vendor the wrapper creates for a private (Derivatives radio: keyed) connection. It runs the public spot
+    /// market data of PublicApiClientAdapter on the credentials' environment and adds the signed spot account:
+    /// the wallet account, balances of the trade accounts (/api/v1/accounts), open orders, placing limit and
+    /// market orders (POST /api/v1/orders) and cancelling them (DELETE /api/v1/orders/{id}). With the futures switch
+    /// on it also shows the futures market data; the futures account and its trading are not in the build.
+    /// </summary>
+    internal class PrivateApiClientAdapter : PublicApiClientAdapter
+    {
+        private readonly KuCoinPrivateSpotClientSettings spot;
+        private readonly KuCoinRestClient privateRest;
+        private readonly ConcurrentDictionary<string, MessageOpenOrder> openOrders = new();
+        private Account[] accounts = [];
+
+        public PrivateApiClientAdapter(params IClientSettings[] settings)
+            : base(settings.Select(s => s.Market == MarketKind.Spot
+                ? new APIClientPublicRESTSettings(new PublicApiMarket.MarketSpot(s.Environment))
+                : (IClientSettings)new KuCoinPublicDerivativeClientSettings(new PublicApiMarket.MarketDerivative(s.Environment))).ToArray())
+        {
+            this.spot = settings.OfType<KuCoinPrivateSpotClientSettings>().FirstOrDefault();
+            if (this.spot != null)
+                this.privateRest = new KuCoinRestClient(this.spot.Environment, this.spot.Credentials);
+        }
+
+        private string AccountId => this.spot.Asset.Id;
+
+        public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
+        {
+            if (this.privateRest == null)
+                return base.Connect(connectRequestParameters);
+
+            var token = connectRequestParameters.CancellationToken;
+            var loaded = this.privateRest.Get<Account[]>("/api/v1/accounts", token, out var error);
+            if (!string.IsNullOrEmpty(error))
+                return ConnectionResult.CreateFail(error);
+            this.accounts = loaded ?? [];
+
+            var result = base.Connect(connectRequestParameters);
+            if (result.State != ConnectionState.Connected)
+                return result;
+
+            var page = this.privateRest.Get<OrdersPage>("/api/v1/orders?status=active", token, out error);
+            if (!string.IsNullOrEmpty(error))
+                return ConnectionResult.CreateFail(error);
+            foreach (var order in page?.Items ?? [])
+                this.openOrders[order.Id] = this.CreateOpenOrder(order);
+
+            return result;
+        }
+
+        public override IList<MessageAccount> GetAccounts(CancellationToken token)
+            => this.spot == null ? new List<MessageAccount>() : new List<MessageAccount> { new() { AccountId = this.AccountId, AccountName = this.spot.Asset.Name, AssetId = this.AccountId } };
+
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
+            => this.accounts.Where(a => a.Type == AccountType.Trade || (this.spot.Margin && a.Type == AccountType.Margin))
+                .GroupBy(a => a.Currency)
+                .Select(g => new MessageCryptoAssetBalances
+                {
+                    AccountId = this.AccountId,
+                    AssetId = g.Key,
+                    TotalBalance = g.Sum(a => a.Balance),
+                    AvailableBalance = g.Sum(a => a.Available),
+                    ReservedBalance = g.Sum(a => a.Holds),
+                    Equity = g.Sum(a => a.Balance)
+                }).ToList();
+
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+            => new List<OrderType> { new LimitOrderType(TimeInForce.GTC), new MarketOrderType(TimeInForce.GTC) };
+
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => this.openOrders.Values.ToList();
+
+        private MessageOpenOrder CreateOpenOrder(SpotOrderInfo order) => new(order.Symbol)
+        {
+            OrderId = order.Id,
+            AccountId = this.AccountId,
+            Side = order.Side == "sell" ? Side.Sell : Side.Buy,
+            OrderTypeId = order.Type == "market" ? OrderType.Market : OrderType.Limit,
+            Price = order.Price,
+            TotalQuantity = order.Size,
+            FilledQuantity = order.DealSize,
+            TimeInForce = TimeInForce.GTC,
+            Status = order.DealSize > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
+            LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds(order.CreatedAt).UtcDateTime
+        };
+
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+        {
+            if (this.privateRest == null || this.Contracts.ContainsKey(parameters.SymbolId))
+                return TradingOperationResult.CreateError(parameters.RequestId, Strings.WrongTradingDataTypeCombination);
+            bool market = parameters.OrderTypeId == OrderType.Market;
+            var body = new Dictionary<string, string>
+            {
+                ["clientOid"] = Guid.NewGuid().ToString("N"),
+                ["side"] = parameters.Side == Side.Sell ? "sell" : "buy",
+                ["symbol"] = parameters.SymbolId,
+                ["type"] = market ? "market" : "limit",
+                ["size"] = parameters.Quantity.ToString(CultureInfo.InvariantCulture)
+            };
+            if (!market)
+                body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
+
+            var placed = this.privateRest.Post<PlacedOrder>("/api/v1/orders", body, parameters.CancellationToken, out var error);
+            if (!string.IsNullOrEmpty(error))
+                return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+            var open = this.CreateOpenOrder(new SpotOrderInfo
+            {
+                Id = placed.OrderId,
+                Symbol = parameters.SymbolId,
+                Side = body["side"],
+                Type = body["type"],
+                Price = market ? double.NaN : parameters.Price,
+                Size = parameters.Quantity,
+                CreatedAt = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+            });
+            this.openOrders[placed.OrderId] = open;
+            this.PushMessage(open);
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
+        }
+
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+        {
+            if (this.privateRest == null)
+                return TradingOperationResult.CreateError(parameters.RequestId, Strings.WrongTradingDataTypeCombination);
+            var cancelled = this.privateRest.Delete<CancelledOrders>("/api/v1/orders/" + parameters.OrderId, parameters.CancellationToken, out var error);
+            if (!string.IsNullOrEmpty(error))
+                return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+            foreach (var id in cancelled?.CancelledOrderIds ?? [])
+            {
+                this.openOrders.TryRemove(id, out _);
+                this.PushMessage(new MessageCloseOrder { OrderId = id });
+            }
+
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+        }
+    }
+}

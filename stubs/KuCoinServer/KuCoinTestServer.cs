@@ -1,0 +1,244 @@
+// Stands in for the KuCoin spot and futures exchanges: the REST endpoints the 014 vendor calls (symbols, futures
+// contracts and klines, timestamp, klines, trade histories, bullet-public/private tokens, accounts, orders) and the WebSocket feed (welcome, ping/pong, topic
+// subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Private requests are checked like the exchange does:
+// KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
+// signed with the secret (key version 2).
+using System.Collections.Concurrent;
+using System.Globalization;
+using System.Security.Cryptography;
+using System.Text;
+using System.Text.Json;
+using System.Text.Json.Nodes;
+using ExchangeServers;
+
+namespace KuCoinServer;
+
+public sealed class KuCoinTestServer : LocalServer
+{
+    private sealed record SymbolRow(string Symbol, string Base, string Quote, double MinSize, double MaxSize, double SizeIncrement, double PriceIncrement);
+    private sealed record CandleRow(string Symbol, string Type, DateTime Time, double Open, double Close, double High, double Low, double Volume, double Amount);
+    private sealed record ContractRow(string Symbol, string Base, string Quote, double Multiplier, double LotSize, double TickSize, double MaxOrderQty, DateTime? Expire);
+    private sealed record TradeRow(string Symbol, DateTime Time, double Price, double Size, string Side, long Sequence);
+    public sealed record OrderRow(string Id, string Symbol, string Side, string Type, double Price, double Size, long CreatedAt)
+    {
+        public bool Active { get; set; } = true;
+    }
+
+    private readonly string apiKey, secret, passphrase;
+    private readonly List<SymbolRow> symbols = new();
+    private readonly List<CandleRow> candles = new();
+    private readonly List<ContractRow> contracts = new();
+    private readonly List<TradeRow> trades = new();
+    private readonly ConcurrentDictionary<(string Currency, string Type), (double Balance, double Holds)> accounts = new();
+    private readonly ConcurrentDictionary<string, OrderRow> orders = new();
+    private readonly ConcurrentDictionary<WebSocketSession, ConcurrentDictionary<string, byte>> subscriptions = new();
+    private long nextId;
+
+    public KuCoinTestServer(string apiKey, string secret, string passphrase)
+    {
+        this.apiKey = apiKey;
+        this.secret = secret;
+        this.passphrase = passphrase;
+    }
+
+    public int RejectedSignatures;
+
+    public IReadOnlyCollection<OrderRow> Orders => orders.Values.ToList();
+
+    public void AddSymbol(string symbol, string baseCurrency, string quoteCurrency, double minSize, double maxSize, double sizeIncrement, double priceIncrement)
+    {
+        lock (symbols) symbols.Add(new SymbolRow(symbol, baseCurrency, quoteCurrency, minSize, maxSize, sizeIncrement, priceIncrement));
+    }
+
+    public void AddContract(string symbol, string baseCurrency, string quoteCurrency, double multiplier, double lotSize, double tickSize, double maxOrderQty, DateTime? expire = null)
+    {
+        lock (contracts) contracts.Add(new ContractRow(symbol, baseCurrency, quoteCurrency, multiplier, lotSize, tickSize, maxOrderQty, expire));
+    }
+
+    /// <summary>A kline; for a futures contract the type is the granularity in minutes ("1").</summary>
+    public void AddCandle(string symbol, string type, DateTime time, double open, double close, double high, double low, double volume, double amount)
+    {
+        lock (candles) candles.Add(new CandleRow(symbol, type, time, open, close, high, low, volume, amount));
+    }
+
+    public void AddTrade(string symbol, DateTime time, double price, double size, string side)
+    {
+        lock (trades) trades.Add(new TradeRow(symbol, time, price, size, side, Interlocked.Increment(ref nextId)));
+    }
+
+    public void SetAccount(string currency, string type, double balance, double holds = 0) => accounts[(currency, type)] = (balance, holds);
+
+    /// <summary>Topics some session subscribed to.</summary>
+    public bool IsSubscribed(string topic) => subscriptions.Any(s => s.Key.IsOpen && s.Value.ContainsKey(topic));
+
+    /// <summary>Sends a data message of a topic to the sessions subscribed to it.</summary>
+    public void Publish(string topic, string subject, JsonObject data)
+    {
+        var text = new JsonObject { ["type"] = "message", ["topic"] = topic, ["subject"] = subject, ["data"] = data }.ToJsonString();
+        foreach (var (session, topics) in subscriptions)
+            if (session.IsOpen && topics.ContainsKey(topic))
+                session.Send(text);
+    }
+
+    private static string Num(double v) => v.ToString(CultureInfo.InvariantCulture);
+
+    private static HttpResponseData Ok(JsonNode data) => new(200, new JsonObject { ["code"] = "200000", ["data"] = data }.ToJsonString());
+
+    private static HttpResponseData Fail(int status, string code, string msg) => new(status, new JsonObject { ["code"] = code, ["msg"] = msg }.ToJsonString());
+
+    private string Sign(string payload) => Convert.ToBase64String(HMACSHA256.HashData(Encoding.UTF8.GetBytes(secret), Encoding.UTF8.GetBytes(payload)));
+
+    private bool Authorized(HttpRequestData r)
+    {
+        var target = r.Path + (string.IsNullOrEmpty(r.Query) ? string.Empty : "?" + r.Query);
+        bool ok = r.Header("KC-API-KEY") == apiKey
+                  && r.Header("KC-API-PASSPHRASE") == Sign(passphrase)
+                  && r.Header("KC-API-SIGN") == Sign(r.Header("KC-API-TIMESTAMP") + r.Method.ToUpperInvariant() + target + (r.Body ?? string.Empty));
+        if (!ok)
+            Interlocked.Increment(ref RejectedSignatures);
+        return ok;
+    }
+
+    private JsonObject Bullet() => new()
+    {
+        ["token"] = "t" + Interlocked.Increment(ref nextId),
+        ["instanceServers"] = new JsonArray(new JsonObject
+        {
+            ["endpoint"] = WsUrl("/endpoint"), ["protocol"] = "websocket", ["encrypt"] = false, ["pingInterval"] = 18000, ["pingTimeout"] = 10000
+        })
+    };
+
+    protected override HttpResponseData OnHttp(HttpRequestData r)
+    {
+        var q = r.QueryParameters;
+        switch (r.Method.ToUpperInvariant(), r.Path)
+        {
+            case ("GET", "/api/v1/timestamp"):
+                return Ok(DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
+            case ("GET", "/api/v1/symbols"):
+                lock (symbols)
+                    return Ok(new JsonArray(symbols.Select(s => (JsonNode)new JsonObject
+                    {
+                        ["symbol"] = s.Symbol, ["name"] = s.Symbol, ["baseCurrency"] = s.Base, ["quoteCurrency"] = s.Quote,
+                        ["baseMinSize"] = Num(s.MinSize), ["baseMaxSize"] = Num(s.MaxSize), ["baseIncrement"] = Num(s.SizeIncrement),
+                        ["priceIncrement"] = Num(s.PriceIncrement), ["enableTrading"] = true, ["isMarginEnabled"] = false
+                    }).ToArray()));
+            case ("GET", "/api/v1/contracts/active"):
+                lock (contracts)
+                    return Ok(new JsonArray(contracts.Select(c => (JsonNode)new JsonObject
+                    {
+                        ["symbol"] = c.Symbol, ["rootSymbol"] = c.Base, ["type"] = c.Expire == null ? "FFWCSX" : "FFICSX", ["baseCurrency"] = c.Base, ["quoteCurrency"] = c.Quote,
+                        ["multiplier"] = c.Multiplier, ["lotSize"] = c.LotSize, ["tickSize"] = c.TickSize, ["maxOrderQty"] = c.MaxOrderQty, ["isInverse"] = false,
+                        ["expireDate"] = c.Expire == null ? null : new DateTimeOffset(c.Expire.Value).ToUnixTimeMilliseconds(), ["status"] = "Open", ["maxLeverage"] = 100
+                    }).ToArray()));
+            case ("GET", "/api/v1/kline/query"):
+            {
+                long from = long.Parse(q.GetValueOrDefault("from", "0")), to = long.Parse(q.GetValueOrDefault("to", "0"));
+                lock (candles)
+                    return Ok(new JsonArray(candles
+                        .Where(c => c.Symbol == q.GetValueOrDefault("symbol") && c.Type == q.GetValueOrDefault("granularity"))
+                        .Where(c => { var t = new DateTimeOffset(c.Time).ToUnixTimeMilliseconds(); return t >= from && (to == 0 || t < to); })
+                        .OrderBy(c => c.Time)
+                        .Select(c => (JsonNode)new JsonArray(new DateTimeOffset(c.Time).ToUnixTimeMilliseconds(), c.Open, c.High, c.Low, c.Close, c.Volume))
+                        .ToArray()));
+            }
+            case ("POST", "/api/v1/bullet-public"):
+                return Ok(Bullet());
+            case ("POST", "/api/v1/bullet-private"):
+                return Authorized(r) ? Ok(Bullet()) : Fail(401, "400005", "Invalid KC-API-SIGN");
+            case ("GET", "/api/v1/market/candles"):
+            {
+                long start = long.Parse(q.GetValueOrDefault("startAt", "0")), end = long.Parse(q.GetValueOrDefault("endAt", "0"));
+                lock (candles)
+                    return Ok(new JsonArray(candles
+                        .Where(c => c.Symbol == q.GetValueOrDefault("symbol") && c.Type == q.GetValueOrDefault("type"))
+                        .Where(c => { var t = new DateTimeOffset(c.Time).ToUnixTimeSeconds(); return t >= start && (end == 0 || t < end); })
+                        .OrderByDescending(c => c.Time)
+                        .Select(c => (JsonNode)new JsonArray(new DateTimeOffset(c.Time).ToUnixTimeSeconds().ToString(), Num(c.Open), Num(c.Close), Num(c.High), Num(c.Low), Num(c.Volume), Num(c.Amount)))
+                        .ToArray()));
+            }
+            case ("GET", "/api/v1/market/histories"):
+                lock (trades)
+                    return Ok(new JsonArray(trades.Where(t => t.Symbol == q.GetValueOrDefault("symbol")).Select(t => (JsonNode)new JsonObject
+                    {
+                        ["sequence"] = t.Sequence.ToString(), ["price"] = Num(t.Price), ["size"] = Num(t.Size), ["side"] = t.Side,
+                        ["time"] = new DateTimeOffset(t.Time).ToUnixTimeMilliseconds() * 1_000_000
+                    }).ToArray()));
+        }
+
+        if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders"))
+            return Fail(404, "404000", "Not found");
+        if (!Authorized(r))
+            return Fail(401, "400005", "Invalid KC-API-SIGN");
+
+        if (r.Method == "GET" && r.Path == "/api/v1/accounts")
+            return Ok(new JsonArray(accounts.Select(a => (JsonNode)new JsonObject
+            {
+                ["id"] = a.Key.Currency + "-" + a.Key.Type, ["currency"] = a.Key.Currency, ["type"] = a.Key.Type,
+                ["balance"] = Num(a.Value.Balance), ["available"] = Num(a.Value.Balance - a.Value.Holds), ["holds"] = Num(a.Value.Holds)
+            }).ToArray()));
+
+        if (r.Method == "GET" && r.Path == "/api/v1/orders")
+            return Ok(new JsonObject { ["items"] = new JsonArray(orders.Values.Where(o => o.Active || q.GetValueOrDefault("status") != "active").Select(OrderJson).ToArray()) });
+
+        if (r.Method == "POST" && r.Path == "/api/v1/orders")
+        {
+            var body = JsonNode.Parse(r.Body ?? "{}")!.AsObject();
+            var symbol = (string)body["symbol"];
+            if (!symbols.Any(s => s.Symbol == symbol))
+                return Fail(400, "400100", "Unsupported trading pair");
+            var type = (string)body["type"] ?? "limit";
+            var price = type == "limit" ? double.Parse((string)body["price"], CultureInfo.InvariantCulture) : double.NaN;
+            var order = new OrderRow("o" + Interlocked.Increment(ref nextId), symbol, (string)body["side"], type, price,
+                double.Parse((string)body["size"], CultureInfo.InvariantCulture), DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
+            orders[order.Id] = order;
+            return Ok(new JsonObject { ["orderId"] = order.Id });
+        }
+
+        if (r.Method == "DELETE" && r.Path.StartsWith("/api/v1/orders/"))
+        {
+            var id = r.Path["/api/v1/orders/".Length..];
+            if (!orders.TryGetValue(id, out var order) || !order.Active)
+                return Fail(400, "400100", "order_not_exist_or_not_allow_to_cancel");
+            order.Active = false;
+            return Ok(new JsonObject { ["cancelledOrderIds"] = new JsonArray(id) });
+        }
+
+        return Fail(404, "404000", "Not found");
+    }
+
+    private static JsonNode OrderJson(OrderRow o) => new JsonObject
+    {
+        ["id"] = o.Id, ["symbol"] = o.Symbol, ["side"] = o.Side, ["type"] = o.Type, ["price"] = double.IsNaN(o.Price) ? "0" : Num(o.Price),
+        ["size"] = Num(o.Size), ["dealSize"] = "0", ["isActive"] = o.Active, ["createdAt"] = o.CreatedAt
+    };
+
+    protected override void OnConnected(WebSocketSession session)
+    {
+        subscriptions[session] = new ConcurrentDictionary<string, byte>();
+        session.Send(new JsonObject { ["id"] = "w" + Interlocked.Increment(ref nextId), ["type"] = "welcome" }.ToJsonString());
+    }
+
+    protected override void OnMessage(WebSocketSession session, string text)
+    {
+        var m = JsonNode.Parse(text)!.AsObject();
+        var id = (string)m["id"];
+        var topics = subscriptions.GetOrAdd(session, _ => new ConcurrentDictionary<string, byte>());
+        switch ((string)m["type"])
+        {
+            case "ping":
+                session.Send(new JsonObject { ["id"] = id, ["type"] = "pong" }.ToJsonString());
+                break;
+            case "subscribe":
+                topics[(string)m["topic"]] = 0;
+                if ((bool?)m["response"] == true)
+                    session.Send(new JsonObject { ["id"] = id, ["type"] = "ack" }.ToJsonString());
+                break;
+            case "unsubscribe":
+                topics.TryRemove((string)m["topic"], out _);
+                if ((bool?)m["response"] == true)
+                    session.Send(new JsonObject { ["id"] = id, ["type"] = "ack" }.ToJsonString());
+                break;
+        }
+    }
+}
