@@ -41,7 +41,7 @@ public sealed partial class Core
         PartsLoader.LoadParts();
         foreach (var type in PartsLoader.FindTypes<IBrandingInformation>())
         {
-            if (type.GetConstructor(Type.EmptyTypes) == null)
+            if (type == typeof(ProgramBrandingInformation) || type.GetConstructor(Type.EmptyTypes) == null)
                 continue;
             try
             {

@@ -12,7 +12,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace LocalFileProviderBranding
 {
-    public class LocalFileBrandingInformation : IBrandingInformation, IXElementSerialization
+    public partial class LocalFileBrandingInformation : IBrandingInformation, IXElementSerialization
     {
         #region Params
         const string FOLDER_NAME_RESOURCES = "Resources";
