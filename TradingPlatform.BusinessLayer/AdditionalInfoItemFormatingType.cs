@@ -7,4 +7,9 @@ public enum AdditionalInfoItemFormatingType
     Double,
     Percent,
     Money,
+    Currency = Money,
+    /// <summary>The value as it is (no formatting).</summary>
+    Default = None,
+    /// <summary>An amount in the account's currency.</summary>
+    DefaultCurrency = Money,
 }

@@ -11,4 +11,6 @@ public enum AvailableDerivatives
     Options = Present,
     All = Present,
     No = NotPresent,
+    /// <summary>Both kinds of derivatives may be listed for the symbol.</summary>
+    Both = 3,
 }

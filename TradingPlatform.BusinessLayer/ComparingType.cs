@@ -24,4 +24,8 @@ public enum ComparingType
     Money = Double,
     Number = Double,
     DateTimeAccurate = 101,
+    Price = Double,
+    Time = DateTime,
+    /// <summary>A value that is not a number, sorted as text.</summary>
+    NotNumber = String,
 }

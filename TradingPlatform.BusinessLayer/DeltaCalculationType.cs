@@ -11,4 +11,6 @@ public enum DeltaCalculationType
     UnderlyingAssetPrice,
     Percents,
     NoDelta,
+    /// <summary>Change given as an absolute price difference.</summary>
+    Absolute = 200,
 }

@@ -4,4 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 public class FormatSettings
 {
     public bool ShowQuantityInLots { get; set; } = true;
+
+    /// <summary>The order types' name of ShowQuantityInLots (one value).</summary>
+    public bool DisplayQuantityInLots { get => this.ShowQuantityInLots; set => this.ShowQuantityInLots = value; }
 }

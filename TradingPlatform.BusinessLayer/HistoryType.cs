@@ -10,4 +10,6 @@ public enum HistoryType
     Mark,
     Midpoint,
     DOM_Quote = BidAsk,
+    /// <summary>Bars the source builds itself (e.g. crypto bars), not built from trades here.</summary>
+    Bar = 100,
 }

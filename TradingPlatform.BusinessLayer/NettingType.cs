@@ -13,4 +13,11 @@ public enum NettingType
     /// <summary>The positions are not netted by a rule of the exchange (the user chooses).</summary>
     Manual = 100,
     Hedging = MultiPosition,
+    Gross = MultiPosition,
+    /// <summary>One net position per symbol (the vendors' name).</summary>
+    Netting = OnePosition,
+    /// <summary>Positions kept per order, closed in the order they were opened (first in, first out).</summary>
+    FIFO = 101,
+    /// <summary>Hedging and netting by the account's own rule per order.</summary>
+    Hybrid = 102,
 }

@@ -12,4 +12,6 @@ public enum PingEnum
     /// <summary>The vendor could not measure the ping.</summary>
     UnableToMeasurePing,
     NoReply,
+    Ok = Connected,
+    Fail = ConnectionFailed,
 }

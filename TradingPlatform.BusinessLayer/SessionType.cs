@@ -9,4 +9,6 @@ public enum SessionType
     Other,
     /// <summary>The exchange's clearing (settlement) period.</summary>
     Clearing,
+    /// <summary>The whole trading session (the vendors' name of Main).</summary>
+    FullSession = Main,
 }

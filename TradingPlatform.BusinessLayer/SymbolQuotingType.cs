@@ -12,4 +12,8 @@ public enum SymbolQuotingType
     CentsPerUnit,
     /// <summary>Quantities are in ticks: one unit is worth TickCost per TickSize of price.</summary>
     Ticks,
+    /// <summary>Price quoted per unit of the base asset.</summary>
+    PerUnit = 200,
+    /// <summary>Bid and ask are both quoted.</summary>
+    TwoSided = 300,
 }

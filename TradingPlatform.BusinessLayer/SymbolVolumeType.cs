@@ -10,4 +10,8 @@ public enum SymbolVolumeType
     /// <summary>The traded quantity, in units of the product.</summary>
     Units = Volume,
     NotSupported = 2,
+    /// <summary>Volumes in whole units (shares).</summary>
+    Integer = 3,
+    /// <summary>The traded quantity, in contracts.</summary>
+    Contracts = Volume,
 }

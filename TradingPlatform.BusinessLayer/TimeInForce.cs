@@ -14,4 +14,12 @@ public enum TimeInForce
     ImmediateOrCancel = IOC,
     FillOrKill = FOK,
     GoodTillDate = GTD,
+    Good_Till_Cancel = GTC,
+    Immediate_or_Cancel = IOC,
+    Fill_or_Kill = FOK,
+    /// <summary>Executed at the session's opening auction.</summary>
+    At_Open = 100,
+    /// <summary>Executed at the session's closing auction.</summary>
+    At_Close = 101,
+    GoodTillDay = GTD,
 }

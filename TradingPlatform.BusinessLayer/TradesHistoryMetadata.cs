@@ -11,4 +11,7 @@ public class TradesHistoryMetadata
 
     /// <summary>Trades are loaded from the start of the current trading day.</summary>
     public bool LoadTradesFromCurrentTradingDate { get; set; }
+
+    /// <summary>Whether trades kept locally may be loaded again from the server.</summary>
+    public bool AllowReloadFromServer { get; set; }
 }

@@ -6,4 +6,7 @@ public abstract partial class Vendor
     public const string CONNECTION = "Connection";
     public const string CONNECTION_REAL = "Real";
     public const string CONNECTION_DEMO = "Demo";
+
+    /// <summary>The name of the settings group that holds a connection's login (user, password, connection kind).</summary>
+    public const string LOGIN_PARAMETERS = "Login parameters";
 }

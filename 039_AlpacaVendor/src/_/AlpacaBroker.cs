@@ -1278,15 +1278,15 @@ namespace 낒
                 && parameters.OrderType.Behavior == OrderTypeBehavior.StopLimit)
                 return TradingOperationResult.CreateError(parameters.RequestId, a.g.낳());
 
-            // A limit price is sent only for the two order types named, and not when it is NaN;
-            // stop price is taken from the trigger price for the other pair.
-            decimal? price = (parameters.OrderTypeId == a.g.냇()
+            // A limit price is sent only for limit and stop-limit (the ids AlpacaConversions gives them), and
+            // not when it is NaN; stop price is taken from the trigger price for stop and stop-limit.
+            decimal? price = (parameters.OrderTypeId == a.g.넁()
                 || parameters.OrderTypeId == a.g.넏())
                 && !double.IsNaN(parameters.Price)
                     ? (decimal)parameters.Price
                     : null;
 
-            decimal? stopPrice = parameters.OrderTypeId == a.g.넁()
+            decimal? stopPrice = parameters.OrderTypeId == a.g.냇()
                 || parameters.OrderTypeId == a.g.넏()
                     ? (decimal)parameters.TriggerPrice
                     : null;
@@ -1395,12 +1395,12 @@ namespace 낒
                     return result;
                 }
 
-                var price = parameters.OrderTypeId == a.g.냇()
+                var price = parameters.OrderTypeId == a.g.넁()
                     || parameters.OrderTypeId == a.g.넏()
                     ? (double?)parameters.Price
                     : null;
 
-                var stopPrice = parameters.OrderTypeId == a.g.넁()
+                var stopPrice = parameters.OrderTypeId == a.g.냇()
                     || parameters.OrderTypeId == a.g.넏()
                     ? (double?)parameters.TriggerPrice
                     : null;
@@ -1570,10 +1570,10 @@ namespace 낒
 
                             message = this.CreateOrderHistory(updatedInformation.Order);
 
-                            // The stored order's total quantity is reduced by the cumulative
-                            // filled quantity reported on the order, so two partial fills of 3 and
-                            // 2 on an order of 10 subtract 3 and then 5, leaving 2, not 5.
-                            pOrder.TotalQuantity -= order.FilledQuantity;
+                            // The stored order's total quantity becomes what is left of the order: its size less the
+                            // cumulative filled quantity reported on the order (partial fills of 3 and then 2 on an
+                            // order of 10 leave 7, then 5).
+                            pOrder.TotalQuantity = order.TotalQuantity - order.FilledQuantity;
                             pOrder.Status = TradingPlatform.BusinessLayer.OrderStatus.PartiallyFilled;
 
                             pendingOrder = pOrder;
@@ -2178,9 +2178,9 @@ namespace 낒
             {
                 var position = this.openPositions[result.PositionId];
 
-                // PnL is computed as (fill price minus average entry) times quantity with no sign
-                // for the side, and net is set equal to gross because no fees are applied here.
-                var pnl = (result.Price - (double)position.BasePosition.AverageEntryPrice) * result.Quantity;
+                // PnL is (fill price minus average entry) times quantity, negated for a buy, which closes a
+                // short; net is set equal to gross because no fees are applied here.
+                var pnl = (result.Price - (double)position.BasePosition.AverageEntryPrice) * result.Quantity * (result.Side == Side.Buy ? -1 : 1);
 
                 result.NetPnl = new()
                 {
