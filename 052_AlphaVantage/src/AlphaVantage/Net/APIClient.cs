@@ -54,7 +54,7 @@ namespace AlphaVantage.Net
         /// Host name alone, apart from the full query URL used for requests.
         /// </summary>
         public const string AlphaVantageBaseUrl = "alphavantage.co";
-        private const string BaseUrl = "https://www.alphavantage.co/query";
+        internal static string BaseUrl = "https://www.alphavantage.co/query";
 
         private const string ApiKeyParameter = "apikey";
         private const string FunctionParameter = "function";

@@ -13,6 +13,7 @@ namespace AlphaVantage.Net
         /// </summary>
         [JsonPropertyName("Note")]
         public string NoteMessagge { get; set; }
+        [JsonPropertyName("Error Message")]
         public string ErrorMessage { get; set; }
     }
 
