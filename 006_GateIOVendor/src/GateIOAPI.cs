@@ -1,6 +1,6 @@
 namespace GateIOVendor
 {
-    using GateIOVendor.API;
+    using global::GateIOVendor.API;
 
     // Important links (English):
     // Websockets: https://www.gate.io/docs/developers/apiv4/ws/en/

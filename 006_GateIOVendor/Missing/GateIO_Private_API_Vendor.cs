@@ -1,0 +1,257 @@
+namespace GateIOVendor
+{
+    using System;
+    using System.Collections.Concurrent;
+    using System.Collections.Generic;
+    using System.Globalization;
+    using System.Linq;
+    using System.Threading;
+    using Newtonsoft.Json.Linq;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Integration;
+    using static GateIO_Public_API_Client;
+
+    /// <summary>
+    /// The vendor the wrapper creates for the keyed (Real) connection: the public market data of the chosen markets
+    /// plus the signed account: spot balances (/spot/accounts) and futures balances (/futures/{settle}/accounts),
+    /// open orders, placing limit and market orders (spot: POST /spot/orders; futures: POST /futures/{settle}/orders
+    /// with a signed size) and cancelling them.
+    /// </summary>
+    internal class GateIO_Private_API_Vendor : GateIO_Public_API_Vendor
+    {
+        protected readonly PrivateAPISettings PrivateSettings;
+        private readonly ConcurrentDictionary<string, MessageOpenOrder> openOrders = new();
+        private readonly List<MessageCryptoAssetBalances> balances = new();
+
+        public GateIO_Private_API_Vendor(PrivateAPISettings settings)
+            : base(new GateIO_Public_API_Client(settings.Settings, settings.ApiKey, settings.ApiSecretKey))
+            => this.PrivateSettings = settings;
+
+        internal string AccountId => ExchangeId + " " + this.PrivateSettings.ApiKey;
+
+        public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
+        {
+            var result = base.Connect(connectRequestParameters);
+            if (result.State != ConnectionState.Connected)
+                return result;
+
+            var token = connectRequestParameters.CancellationToken;
+            if (!this.LoadBalances(token, out var error) || !this.LoadOpenOrders(token, out error))
+            {
+                // The public streams opened above are closed again.
+                this.Disconnect();
+                return ConnectionResult.CreateFail(error);
+            }
+
+            return result;
+        }
+
+        private IEnumerable<string> Settles => new[] { ("usdt", this.Settings.Products.UseUSDTFutures), ("btc", this.Settings.Products.UseBTCFutures) }.Where(s => s.Item2).Select(s => s.Item1);
+
+        private bool LoadBalances(CancellationToken token, out string error)
+        {
+            error = null;
+            var loaded = new List<MessageCryptoAssetBalances>();
+            if (this.Settings.Products.UseSpot)
+            {
+                var spot = this.Client.Get("/spot/accounts", null, token, out error);
+                if (error != null)
+                    return false;
+                foreach (var a in spot.OfType<JObject>())
+                {
+                    double available = D(a["available"]), locked = D(a["locked"]);
+                    loaded.Add(new MessageCryptoAssetBalances { AccountId = this.AccountId, AssetId = (string)a["currency"], AvailableBalance = available, ReservedBalance = locked, TotalBalance = available + locked, Equity = available + locked });
+                }
+            }
+
+            foreach (var settle in this.Settles)
+            {
+                var f = this.Client.Get($"/futures/{settle}/accounts", null, token, out error) as JObject;
+                if (error != null)
+                    return false;
+                if (f == null)
+                    continue;
+                double total = D(f["total"]), available = D(f["available"]);
+                loaded.Add(new MessageCryptoAssetBalances { AccountId = this.AccountId, AssetId = ((string)f["currency"] ?? settle).ToUpperInvariant(), TotalBalance = total, AvailableBalance = available, ReservedBalance = total - available, Equity = total + D(f["unrealised_pnl"]) });
+            }
+
+            lock (this.balances)
+            {
+                this.balances.Clear();
+                this.balances.AddRange(loaded);
+            }
+
+            return true;
+        }
+
+        private bool LoadOpenOrders(CancellationToken token, out string error)
+        {
+            error = null;
+            if (this.Settings.Products.UseSpot)
+            {
+                var pages = this.Client.Get("/spot/open_orders", null, token, out error);
+                if (error != null)
+                    return false;
+                foreach (var o in pages.SelectMany(p => p["orders"]).OfType<JObject>())
+                    this.openOrders[(string)o["id"]] = this.CreateSpotOrder(o);
+            }
+
+            foreach (var settle in this.Settles)
+            {
+                var orders = this.Client.Get($"/futures/{settle}/orders", "status=open", token, out error);
+                if (error != null)
+                    return false;
+                foreach (var o in orders.OfType<JObject>())
+                    this.openOrders[(string)o["id"]] = this.CreateFuturesOrder(o, settle);
+            }
+
+            return true;
+        }
+
+        public override IList<MessageAccount> GetAccounts(CancellationToken token)
+            => new List<MessageAccount> { new() { AccountId = this.AccountId, AccountName = this.AccountId, AssetId = "USDT" } };
+
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
+        {
+            lock (this.balances)
+                return this.balances.ToList();
+        }
+
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+            => new List<OrderType> { new LimitOrderType(TimeInForce.GTC, TimeInForce.IOC), new MarketOrderType(TimeInForce.IOC) };
+
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => this.openOrders.Values.ToList();
+
+        private MessageOpenOrder CreateSpotOrder(JObject o)
+        {
+            double amount = D(o["amount"]);
+            return new MessageOpenOrder((string)o["currency_pair"])
+            {
+                OrderId = (string)o["id"],
+                AccountId = this.AccountId,
+                Side = (string)o["side"] == "sell" ? Side.Sell : Side.Buy,
+                OrderTypeId = (string)o["type"] == "market" ? OrderType.Market : OrderType.Limit,
+                Price = D(o["price"]),
+                TotalQuantity = amount,
+                FilledQuantity = amount - D(o["left"] ?? o["amount"]),
+                TimeInForce = (string)o["time_in_force"] == "ioc" ? TimeInForce.IOC : TimeInForce.GTC,
+                Status = D(o["left"] ?? o["amount"]) < amount ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
+                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)D(o["update_time_ms"] ?? o["create_time_ms"])).UtcDateTime
+            };
+        }
+
+        private MessageOpenOrder CreateFuturesOrder(JObject o, string settle)
+        {
+            double size = D(o["size"]), left = D(o["left"] ?? o["size"]);
+            double price = D(o["price"]);
+            return new MessageOpenOrder(ContractId((string)o["contract"], settle))
+            {
+                OrderId = (string)o["id"],
+                AccountId = this.AccountId,
+                Side = size < 0 ? Side.Sell : Side.Buy,
+                OrderTypeId = price == 0 ? OrderType.Market : OrderType.Limit,
+                Price = price,
+                TotalQuantity = Math.Abs(size),
+                FilledQuantity = Math.Abs(size) - Math.Abs(left),
+                TimeInForce = (string)o["tif"] == "ioc" ? TimeInForce.IOC : TimeInForce.GTC,
+                Status = Math.Abs(left) < Math.Abs(size) ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
+                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)(D(o["create_time"]) * 1000)).UtcDateTime
+            };
+        }
+
+        private static string Text(double value) => value.ToString(CultureInfo.InvariantCulture);
+
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+        {
+            bool market = parameters.OrderTypeId == OrderType.Market;
+            if (!market && parameters.OrderTypeId != OrderType.Limit)
+                return TradingOperationResult.CreateError(parameters.RequestId, "Order type not allowed: " + parameters.OrderTypeId);
+            string tif = market || parameters.TimeInForce == TimeInForce.IOC ? "ioc" : "gtc";
+            JObject placed;
+            string error;
+            MessageOpenOrder open;
+            if (this.Contracts.TryGetValue(parameters.SymbolId, out var contract))
+            {
+                // Futures: whole contracts, negative size sells; price "0" with ioc is a market order.
+                var body = new Dictionary<string, object>
+                {
+                    ["contract"] = (string)contract.Contract["name"],
+                    ["size"] = (long)(parameters.Side == Side.Sell ? -parameters.Quantity : parameters.Quantity),
+                    ["price"] = market ? "0" : Text(parameters.Price),
+                    ["tif"] = tif
+                };
+                placed = this.Client.Post($"/futures/{contract.Settle}/orders", body, parameters.CancellationToken, out error) as JObject;
+                if (error != null)
+                    return TradingOperationResult.CreateError(parameters.RequestId, error);
+                open = this.CreateFuturesOrder(placed, contract.Settle);
+            }
+            else if (this.SpotPairs.ContainsKey(parameters.SymbolId))
+            {
+                var body = new Dictionary<string, string>
+                {
+                    ["currency_pair"] = parameters.SymbolId,
+                    ["type"] = market ? "market" : "limit",
+                    ["account"] = "spot",
+                    ["side"] = parameters.Side == Side.Sell ? "sell" : "buy",
+                    ["amount"] = Text(parameters.Quantity),
+                    ["time_in_force"] = tif
+                };
+                if (!market)
+                    body["price"] = Text(parameters.Price);
+                placed = this.Client.Post("/spot/orders", body, parameters.CancellationToken, out error) as JObject;
+                if (error != null)
+                    return TradingOperationResult.CreateError(parameters.RequestId, error);
+                open = this.CreateSpotOrder(placed);
+            }
+            else
+            {
+                return TradingOperationResult.CreateError(parameters.RequestId, "Unknown symbol: " + parameters.SymbolId);
+            }
+
+            if ((string)placed["status"] == "open")
+            {
+                this.openOrders[open.OrderId] = open;
+                this.PushMessage(open);
+            }
+
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, open.OrderId);
+        }
+
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+        {
+            this.openOrders.TryGetValue(parameters.OrderId, out var order);
+            string symbolId = order?.SymbolId ?? parameters.Order?.Symbol?.Id;
+            string error;
+            if (symbolId != null && this.Contracts.TryGetValue(symbolId, out var contract))
+                this.Client.Delete($"/futures/{contract.Settle}/orders/{parameters.OrderId}", null, parameters.CancellationToken, out error);
+            else
+                this.Client.Delete($"/spot/orders/{parameters.OrderId}", "currency_pair=" + symbolId, parameters.CancellationToken, out error);
+            if (error != null)
+                return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+            this.openOrders.TryRemove(parameters.OrderId, out _);
+            this.PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+        }
+    }
+
+    /// <summary>
+    /// The vendor of the Real connection in demo mode: the exchange's futures testnet (USDT-settled contracts only;
+    /// the product switches and the pass phrase are not used), signed with the testnet key and secret.
+    /// </summary>
+    internal class GateIO_Testnet_API_Vendor : GateIO_Private_API_Vendor
+    {
+        public GateIO_Testnet_API_Vendor(TestnetAPISettings settings)
+            : base(UsdtFuturesOnly(settings))
+        {
+        }
+
+        private static TestnetAPISettings UsdtFuturesOnly(TestnetAPISettings settings)
+        {
+            settings.Settings.Products.UseSpot = false;
+            settings.Settings.Products.UseUSDTFutures = true;
+            settings.Settings.Products.UseBTCFutures = false;
+            return settings;
+        }
+    }
+}

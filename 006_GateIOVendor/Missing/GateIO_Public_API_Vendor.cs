@@ -1,0 +1,330 @@
+namespace GateIOVendor
+{
+    using System;
+    using System.Collections.Concurrent;
+    using System.Collections.Generic;
+    using System.Diagnostics;
+    using System.Linq;
+    using System.Threading;
+    using global::GateIOVendor.API.Websocket;
+    using Newtonsoft.Json.Linq;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Integration;
+    using static GateIO_Public_API_Client;
+
+    /// <summary>
+    /// The vendor the wrapper creates for the Autodetect connection (and the base of the keyed ones): the markets the
+    /// product switches choose (spot currency pairs, USDT- and BTC-settled futures contracts), their book ticker
+    /// (Quote), trades (Last) and order book (DOMQuote) streams, candles and trades for history. A spot pair and a
+    /// perpetual contract share their exchange name (BTC_USDT), so a contract's symbol id is "name.settle".
+    /// </summary>
+    internal class GateIO_Public_API_Vendor : Vendor
+    {
+        internal const string ExchangeId = "Gate.io";
+        protected readonly GateIO_Public_API_Client Client;
+        protected readonly ConcurrentDictionary<string, JObject> SpotPairs = new();
+        protected readonly ConcurrentDictionary<string, (string Settle, JObject Contract)> Contracts = new();
+        private readonly ConcurrentDictionary<string, GateIOStream> streams = new();
+        private readonly ConcurrentDictionary<string, int> subscriptions = new();
+
+        public GateIO_Public_API_Vendor(GateIO_Public_API_Client client) => this.Client = client;
+
+        protected APISettings Settings => this.Client.Settings;
+
+        public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
+        {
+            var token = connectRequestParameters.CancellationToken;
+            var products = this.Settings.Products;
+            if (products.UseSpot)
+            {
+                var pairs = this.Client.Get("/spot/currency_pairs", null, token, out var error);
+                if (error != null)
+                    return ConnectionResult.CreateFail(error);
+                foreach (var p in pairs.OfType<JObject>().Where(p => (string)p["trade_status"] != "untradable"))
+                    this.SpotPairs[(string)p["id"]] = p;
+                if (!this.OpenStream("spot", this.Settings.SpotWebsocketEndpoint, token, out error))
+                    return ConnectionResult.CreateFail(error);
+            }
+
+            foreach (var (settle, use, url) in new[] { ("usdt", products.UseUSDTFutures, this.Settings.FuturesUsdtWebsocketEndpoint), ("btc", products.UseBTCFutures, this.Settings.FuturesBtcWebsocketEndpoint) })
+            {
+                if (!use)
+                    continue;
+                var contracts = this.Client.Get($"/futures/{settle}/contracts", null, token, out var error);
+                if (error != null)
+                    return ConnectionResult.CreateFail(error);
+                foreach (var c in contracts.OfType<JObject>().Where(c => !(bool?)c["in_delisting"] ?? true))
+                    this.Contracts[ContractId((string)c["name"], settle)] = (settle, c);
+                if (!this.OpenStream(settle, url, token, out error))
+                    return ConnectionResult.CreateFail(error);
+            }
+
+            return token.IsCancellationRequested ? ConnectionResult.CreateCancelled() : ConnectionResult.CreateSuccess();
+        }
+
+        private bool OpenStream(string key, string url, CancellationToken token, out string error)
+        {
+            error = null;
+            try
+            {
+                var stream = new GateIOStream(m => this.OnStreamMessage(key, m));
+                stream.Connect(url, token);
+                this.streams[key] = stream;
+                return true;
+            }
+            catch (Exception ex)
+            {
+                error = ex.Message;
+                return false;
+            }
+        }
+
+        public override void Disconnect()
+        {
+            foreach (var s in this.streams.Values)
+                s.Dispose();
+            this.streams.Clear();
+            this.subscriptions.Clear();
+        }
+
+        public override PingResult Ping()
+        {
+            var watch = Stopwatch.StartNew();
+            this.Client.Get("/spot/time", null, CancellationToken.None, out var error);
+            if (error != null || this.streams.Values.Any(s => !s.IsOpen))
+                return new PingResult { State = PingEnum.Disconnected };
+            return new PingResult { State = PingEnum.Connected, PingTime = watch.Elapsed };
+        }
+
+        public override MessageSymbolTypes GetSymbolTypes(CancellationToken token)
+            => new() { SymbolTypes = this.Contracts.IsEmpty ? new List<SymbolType> { SymbolType.Crypto } : new List<SymbolType> { SymbolType.Crypto, SymbolType.Swap } };
+
+        public override IList<MessageExchange> GetExchanges(CancellationToken token)
+            => new List<MessageExchange> { new() { Id = ExchangeId, ExchangeName = ExchangeId } };
+
+        public override IList<MessageAsset> GetAssets(CancellationToken token)
+            => this.SpotPairs.Values.SelectMany(p => new[] { (string)p["base"], (string)p["quote"] })
+                .Concat(this.Contracts.Values.SelectMany(c => ((string)c.Contract["name"]).Split('_')))
+                .Distinct().Select(a => new MessageAsset { Id = a, Name = a, MinimumChange = 1e-8 }).ToList<MessageAsset>();
+
+        public override IList<MessageSymbol> GetSymbols(CancellationToken token)
+            => this.SpotPairs.Values.Select(this.CreateSpotSymbol).Concat(this.Contracts.Select(c => this.CreateContractSymbol(c.Key, c.Value.Contract))).ToList();
+
+        private MessageSymbol CreateSpotSymbol(JObject p)
+        {
+            // precision and amount_precision are decimal places of price and amount.
+            double tick = Math.Pow(10, -((int?)p["precision"] ?? 8));
+            double step = Math.Pow(10, -((int?)p["amount_precision"] ?? 8));
+            return new MessageSymbol((string)p["id"])
+            {
+                Name = (string)p["id"],
+                Description = p["base"] + "/" + p["quote"],
+                SymbolType = SymbolType.Crypto,
+                ExchangeId = ExchangeId,
+                HistoryType = HistoryType.Last,
+                ProductAssetId = (string)p["base"],
+                QuotingCurrencyAssetID = (string)p["quote"],
+                MinLot = p["min_base_amount"] != null ? D(p["min_base_amount"]) : step,
+                MaxLot = double.MaxValue,
+                LotStep = step,
+                TickSize = tick,
+                VariableTickList = new List<VariableTick> { new(tick) }
+            };
+        }
+
+        internal static string ContractId(string name, string settle) => name + "." + settle;
+
+        private MessageSymbol CreateContractSymbol(string id, JObject c)
+        {
+            string name = (string)c["name"];
+            var parts = name.Split('_');
+            double tick = D(c["order_price_round"]);
+            return new MessageSymbol(id)
+            {
+                Name = name,
+                Description = name.Replace('_', '/') + " perpetual",
+                SymbolType = SymbolType.Swap,
+                ExchangeId = ExchangeId,
+                HistoryType = HistoryType.Last,
+                ProductAssetId = parts[0],
+                QuotingCurrencyAssetID = parts.Length > 1 ? parts[1] : parts[0],
+                // Futures amounts are whole contracts of quanto_multiplier base units each.
+                LotSize = D(c["quanto_multiplier"]) is var m && m > 0 ? m : 1,
+                MinLot = c["order_size_min"] != null ? D(c["order_size_min"]) : 1,
+                MaxLot = c["order_size_max"] != null ? D(c["order_size_max"]) : double.MaxValue,
+                LotStep = 1,
+                TickSize = tick,
+                VariableTickList = new List<VariableTick> { new(tick) }
+            };
+        }
+
+        public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
+        {
+            var (stream, channel, payload) = this.Channel(parameters);
+            if (stream != null && this.subscriptions.AddOrUpdate(channel + payload[0], 1, (_, n) => n + 1) == 1)
+                stream.Subscribe(channel, payload);
+        }
+
+        public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
+        {
+            var (stream, channel, payload) = this.Channel(parameters);
+            string key = channel + payload?[0];
+            if (stream == null || !this.subscriptions.TryGetValue(key, out var n))
+                return;
+            if (n <= 1)
+            {
+                this.subscriptions.TryRemove(key, out _);
+                stream.Unsubscribe(channel, payload);
+            }
+            else
+            {
+                this.subscriptions[key] = n - 1;
+            }
+        }
+
+        private (GateIOStream Stream, string Channel, string[] Payload) Channel(SubscribeQuotesParameters p)
+        {
+            string id = p.SymbolId;
+            if (this.Contracts.TryGetValue(id, out var c))
+            {
+                this.streams.TryGetValue(c.Settle, out var fs);
+                id = (string)c.Contract["name"];
+                return p.SubscribeType switch
+                {
+                    SubscribeQuoteType.Level1 => (fs, GateIOWebsocketChannels.FuturesBookTicker, new[] { id }),
+                    SubscribeQuoteType.Last => (fs, GateIOWebsocketChannels.FuturesTrades, new[] { id }),
+                    SubscribeQuoteType.Level2 => (fs, GateIOWebsocketChannels.FuturesOrderBook, new[] { id, "20", "0" }),
+                    _ => default
+                };
+            }
+
+            if (!this.SpotPairs.ContainsKey(id) || !this.streams.TryGetValue("spot", out var s))
+                return default;
+            return p.SubscribeType switch
+            {
+                SubscribeQuoteType.Level1 => (s, GateIOWebsocketChannels.SpotBookTicker, new[] { id }),
+                SubscribeQuoteType.Last => (s, GateIOWebsocketChannels.SpotTrades, new[] { id }),
+                SubscribeQuoteType.Level2 => (s, GateIOWebsocketChannels.SpotOrderBook, new[] { id, "20", "100ms" }),
+                _ => default
+            };
+        }
+
+        private static DateTime FromMs(long ms) => DateTimeOffset.FromUnixTimeMilliseconds(ms).UtcDateTime;
+
+        /// <summary>A message of the spot stream (market "spot") or of a futures settle's stream (its settle).</summary>
+        protected virtual void OnStreamMessage(string market, JObject message)
+        {
+            var result = message["result"];
+            string Id(string name) => market == "spot" ? name : ContractId(name, market);
+            switch ((string)message["channel"])
+            {
+                case GateIOWebsocketChannels.SpotBookTicker:
+                case GateIOWebsocketChannels.FuturesBookTicker:
+                    this.PushMessage(new Quote(Id((string)result["s"]), D(result["b"]), D(result["B"]), D(result["a"]), D(result["A"]), FromMs((long)result["t"])));
+                    break;
+                case GateIOWebsocketChannels.SpotTrades:
+                    this.PushMessage(new Last(Id((string)result["currency_pair"]), D(result["price"]), D(result["amount"]), FromMs((long)D(result["create_time_ms"])))
+                    {
+                        TradeId = (string)result["id"],
+                        AggressorFlag = (string)result["side"] == "buy" ? AggressorFlag.Buy : AggressorFlag.Sell
+                    });
+                    break;
+                case GateIOWebsocketChannels.FuturesTrades:
+                    // A futures trade's size is signed: negative is a sell.
+                    foreach (var t in result.OfType<JObject>())
+                    {
+                        double size = D(t["size"]);
+                        this.PushMessage(new Last(Id((string)t["contract"]), D(t["price"]), Math.Abs(size), FromMs((long)D(t["create_time_ms"])))
+                        {
+                            TradeId = (string)t["id"],
+                            AggressorFlag = size < 0 ? AggressorFlag.Sell : AggressorFlag.Buy
+                        });
+                    }
+
+                    break;
+                case GateIOWebsocketChannels.SpotOrderBook:
+                case GateIOWebsocketChannels.FuturesOrderBook:
+                {
+                    string symbol = Id((string)(result["s"] ?? result["contract"]));
+                    var time = FromMs((long)result["t"]);
+                    var dom = new DOMQuote(symbol, time);
+                    // Spot levels are [price, amount]; futures levels are {p, s}.
+                    foreach (var (side, list) in new[] { (QuotePriceType.Bid, dom.Bids), (QuotePriceType.Ask, dom.Asks) })
+                    {
+                        foreach (var row in (JArray)result[side == QuotePriceType.Bid ? "bids" : "asks"])
+                        {
+                            var price = row is JArray ? row[0] : row["p"];
+                            var size = row is JArray ? row[1] : row["s"];
+                            list.Add(new Level2Quote(side, symbol, price.ToString(), D(price), D(size), time));
+                        }
+                    }
+
+                    this.PushMessage(dom);
+                    break;
+                }
+            }
+        }
+
+        public override HistoryMetadata GetHistoryMetadata(CancellationToken cancelationToken) => new()
+        {
+            AllowedAggregations = new[] { HistoryAggregationIds.Time, HistoryAggregationIds.Tick },
+            AllowedPeriodsHistoryAggregationTime = new[] { Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.DAY1, Period.WEEK1 },
+            AllowedHistoryTypesHistoryAggregationTime = new[] { HistoryType.Last },
+            AllowedHistoryTypesHistoryAggregationTick = new[] { HistoryType.Last }
+        };
+
+        private static string Interval(Period period) => period.BasePeriod switch
+        {
+            BasePeriod.Minute => period.PeriodMultiplier + "m",
+            BasePeriod.Hour => period.PeriodMultiplier + "h",
+            BasePeriod.Day => period.PeriodMultiplier + "d",
+            BasePeriod.Week => period.PeriodMultiplier + "w",
+            _ => null
+        };
+
+        public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters)
+        {
+            var items = new List<IHistoryItem>();
+            var token = requestParameters.CancellationToken;
+            string id = requestParameters.SymbolId;
+            var fromTime = requestParameters.FromTime.ToUniversalTime();
+            var toTime = requestParameters.ToTime == default ? DateTime.UtcNow : requestParameters.ToTime.ToUniversalTime();
+            long from = new DateTimeOffset(fromTime).ToUnixTimeSeconds(), to = new DateTimeOffset(toTime).ToUnixTimeSeconds();
+            bool futures = this.Contracts.TryGetValue(id, out var contract);
+            if (futures)
+                id = (string)contract.Contract["name"];
+
+            if (requestParameters.Aggregation is HistoryAggregationTime time)
+            {
+                string interval = Interval(time.Period);
+                if (interval == null)
+                    return items;
+                var rows = futures
+                    ? this.Client.Get($"/futures/{contract.Settle}/candlesticks", $"contract={id}&interval={interval}&from={from}&to={to}", token, out _)
+                    : this.Client.Get("/spot/candlesticks", $"currency_pair={id}&interval={interval}&from={from}&to={to}", token, out _);
+                foreach (var r in rows ?? new JArray())
+                {
+                    // Spot rows: [time, quote volume, close, high, low, open, base volume, finished]; futures: {t, v, c, h, l, o}.
+                    var bar = r is JArray
+                        ? new HistoryItemBar { TicksLeft = FromMs((long)D(r[0]) * 1000).Ticks, Open = D(r[5]), High = D(r[3]), Low = D(r[4]), Close = D(r[2]), Volume = D(r[6]), QuoteAssetVolume = D(r[1]) }
+                        : new HistoryItemBar { TicksLeft = FromMs((long)D(r["t"]) * 1000).Ticks, Open = D(r["o"]), High = D(r["h"]), Low = D(r["l"]), Close = D(r["c"]), Volume = D(r["v"]) };
+                    items.Add(bar);
+                }
+            }
+            else if (requestParameters.Aggregation is HistoryAggregationTick)
+            {
+                var trades = futures
+                    ? this.Client.Get($"/futures/{contract.Settle}/trades", $"contract={id}&from={from}&to={to}", token, out _)
+                    : this.Client.Get("/spot/trades", $"currency_pair={id}&from={from}&to={to}", token, out _);
+                foreach (var t in trades ?? new JArray())
+                {
+                    double size = D(t[futures ? "size" : "amount"]);
+                    bool sell = futures ? size < 0 : (string)t["side"] == "sell";
+                    items.Add(new HistoryItemLast { TicksLeft = FromMs((long)D(t["create_time_ms"])).Ticks, Price = D(t["price"]), Volume = Math.Abs(size), AggressorFlag = sell ? AggressorFlag.Sell : AggressorFlag.Buy });
+                }
+            }
+
+            return items.OrderBy(i => i.TicksLeft).ToList();
+        }
+    }
+}

@@ -1,0 +1,62 @@
+using GateIOServer;
+using TradingPlatform.BusinessLayer;
+
+namespace GateIOVendor.Tests;
+
+/// <summary>
+/// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, the BTC_USDT perpetual, minute candles and trades
+/// of BTC_USDT, USDT and BTC spot balances), the part's endpoints pointed at it, the core initialized from the output
+/// folder, and two connected connections: public (Autodetect) and private (Real, keyed).
+/// </summary>
+public sealed class GateIOFixture : IDisposable
+{
+    public const string ApiKey = "gate-key";
+    public const string Secret = "gate-secret";
+    public static readonly DateTime HistoryStart = new(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc);
+
+    public GateIOTestServer Server { get; } = new(ApiKey, Secret);
+    public Connection Public { get; }
+    public Connection Private { get; }
+
+    public GateIOFixture()
+    {
+        Server.AddPair("BTC_USDT", "BTC", "USDT", 1, 4, 0.0001);
+        Server.AddPair("ETH_USDT", "ETH", "USDT", 2, 3, 0.001);
+        Server.AddContract("BTC_USDT", 0.0001, 0.1);
+        Server.AddSpotCandle("BTC_USDT", "1m", HistoryStart, 100, 106, 99, 105, 3);
+        Server.AddSpotCandle("BTC_USDT", "1m", HistoryStart.AddMinutes(1), 105, 105, 102, 103, 1);
+        Server.AddSpotTrade("BTC_USDT", HistoryStart.AddSeconds(10), 100, 1, "buy");
+        Server.AddSpotTrade("BTC_USDT", HistoryStart.AddSeconds(40), 105, 2, "sell");
+        Server.SetSpotAccount("USDT", 900, 100);
+        Server.SetSpotAccount("BTC", 0.5);
+
+        APISettingsFactory.RestEndpoint = APISettingsFactory.TestNetRestEndpoint = Server.HttpUrl;
+        APISettingsFactory.SpotWebsocketEndpoint = Server.SpotWsUrl;
+        APISettingsFactory.FuturesUsdtWebsocketEndpoint = APISettingsFactory.TestNetFuturesWebsocketEndpoint = Server.FuturesUsdtWsUrl;
+        APISettingsFactory.FuturesBtcWebsocketEndpoint = Server.WsUrl("/v4/ws/btc");
+
+        Core.Instance.Initialize();
+        Public = BehindGuardGateIOVendor.CreateConnection();
+        var result = Public.Connect();
+        Assert.True(result.Success, result.Message);
+        Private = BehindGuardGateIOVendor.CreateConnection(ApiKey, Secret, "pass");
+        result = Private.Connect();
+        Assert.True(result.Success, result.Message);
+    }
+
+    public void WaitFor(Func<bool> condition, string what)
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+
+    public void Dispose()
+    {
+        Public.Disconnect();
+        Private.Disconnect();
+        Server.Dispose();
+    }
+}
+
+[CollectionDefinition(Name)]
+public sealed class GateIOCollection : ICollectionFixture<GateIOFixture>
+{
+    public const string Name = "Gate.io";
+}

@@ -1,0 +1,166 @@
+using System.Text.Json.Nodes;
+using GateIOVendor.API.Websocket;
+using TradingPlatform.BusinessLayer;
+
+namespace GateIOVendor.Tests;
+
+[Collection(GateIOCollection.Name)]
+public sealed class GateIOVendorTests
+{
+    private readonly GateIOFixture fixture;
+
+    public GateIOVendorTests(GateIOFixture fixture) => this.fixture = fixture;
+
+    [Fact]
+    public void PublicConnection_ListsSpotPairsAndFuturesContracts()
+    {
+        Assert.Equal(ConnectionState.Connected, fixture.Public.State);
+        var eth = fixture.Public.BusinessObjects.GetSymbol("ETH_USDT");
+        Assert.Equal((SymbolType.Crypto, 0.01, 0.001, 0.001), (eth.SymbolType, eth.TickSize, eth.MinLot, eth.LotStep));
+        var swap = fixture.Public.BusinessObjects.GetSymbol("BTC_USDT.usdt");
+        Assert.Equal((SymbolType.Swap, 0.1, 0.0001), (swap.SymbolType, swap.TickSize, swap.LotSize));
+    }
+
+    [Fact]
+    public void SubscribedPairReceivesBookTickerTradesAndBook()
+    {
+        var eth = fixture.Public.BusinessObjects.GetSymbol("ETH_USDT");
+        Quote quote = null;
+        Last last = null;
+        DOMQuote book = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        LastHandler onLast = (_, l) => last = l;
+        Level2Handler onBook = (_, _, d) => book = d;
+        eth.NewQuote += onQuote;
+        eth.NewLast += onLast;
+        eth.NewLevel2 += onBook;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotBookTicker, "ETH_USDT") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotTrades, "ETH_USDT")
+                                  && fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotOrderBook, "ETH_USDT"), "the subscriptions");
+            long ms = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+            fixture.Server.Publish(GateIOWebsocketChannels.SpotBookTicker, "ETH_USDT", new JsonObject { ["t"] = ms, ["s"] = "ETH_USDT", ["b"] = "2000.5", ["B"] = "3", ["a"] = "2001", ["A"] = "4" });
+            fixture.Server.Publish(GateIOWebsocketChannels.SpotTrades, "ETH_USDT", new JsonObject { ["id"] = 7, ["create_time_ms"] = ms.ToString(), ["side"] = "sell", ["currency_pair"] = "ETH_USDT", ["amount"] = "2", ["price"] = "2000.75" });
+            fixture.Server.Publish(GateIOWebsocketChannels.SpotOrderBook, "ETH_USDT", new JsonObject { ["t"] = ms, ["s"] = "ETH_USDT", ["bids"] = new JsonArray(new JsonArray("2000.5", "3")), ["asks"] = new JsonArray(new JsonArray("2001", "4"), new JsonArray("2002", "1")) });
+            fixture.WaitFor(() => quote != null && last != null && book != null, "the quote, the trade and the book");
+
+            Assert.Equal((2000.5, 3d, 2001d, 4d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+            Assert.Equal((2000.75, 2d, AggressorFlag.Sell), (last.Price, last.Size, last.AggressorFlag));
+            Assert.Equal(new[] { 2001d, 2002d }, book.Asks.Select(a => a.Price).ToArray());
+        }
+        finally
+        {
+            eth.NewQuote -= onQuote;
+            eth.NewLast -= onLast;
+            eth.NewLevel2 -= onBook;
+        }
+    }
+
+    [Fact]
+    public void LoadsMinuteCandlesAndTicksOldestFirst()
+    {
+        var btc = fixture.Public.BusinessObjects.GetSymbol("BTC_USDT");
+        var bars = btc.GetHistory(Period.MIN1, GateIOFixture.HistoryStart, GateIOFixture.HistoryStart.AddMinutes(5)).Cast<HistoryItemBar>().ToArray();
+        Assert.Equal(2, bars.Length);
+        Assert.Equal(GateIOFixture.HistoryStart, bars[0].TimeLeft);
+        Assert.Equal((100d, 106d, 99d, 105d, 3d), (bars[0].Open, bars[0].High, bars[0].Low, bars[0].Close, bars[0].Volume));
+
+        var ticks = btc.GetHistory(new HistoryRequestParameters
+        {
+            Aggregation = new HistoryAggregationTick(HistoryType.Last),
+            FromTime = GateIOFixture.HistoryStart,
+            ToTime = GateIOFixture.HistoryStart.AddMinutes(1)
+        }).Cast<HistoryItemLast>().ToArray();
+        Assert.Equal(new[] { (100d, AggressorFlag.Buy), (105d, AggressorFlag.Sell) }, ticks.Select(t => (t.Price, t.AggressorFlag)).ToArray());
+    }
+
+    [Fact]
+    public void PrivateConnection_BalancesAndSignedPlaceAndCancel()
+    {
+        int rejectedBefore = fixture.Server.RejectedSignatures;
+        var balances = fixture.Private.Vendor.GetCryptoAssetBalances(CancellationToken.None);
+        var usdt = balances.Single(b => b.AssetId == "USDT" && b.TotalBalance > 0);
+        Assert.Equal((1000d, 900d, 100d), (usdt.TotalBalance, usdt.AvailableBalance, usdt.ReservedBalance));
+
+        var account = fixture.Private.BusinessObjects.Accounts.Single();
+        var eth = fixture.Private.BusinessObjects.GetSymbol("ETH_USDT");
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = eth, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 1900, Quantity = 0.25, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        var sent = fixture.Server.Orders.Single(o => o.Id == placed.OrderId);
+        Assert.Equal(("buy", "limit", 1900d, 0.25), (sent.Side, sent.Type, sent.Price, sent.Amount));
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) != null, "the order");
+
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        Assert.False(sent.Open);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) == null, "the order to leave");
+        Assert.Equal(rejectedBefore, fixture.Server.RejectedSignatures);
+    }
+
+    [Fact]
+    public void WrongSecretIsRefusedWithTheExchangesMessage()
+    {
+        var result = BehindGuardGateIOVendor.CreateConnection(GateIOFixture.ApiKey, "other", "pass").Connect();
+        Assert.False(result.Success);
+        Assert.Contains("INVALID_SIGNATURE", result.Message);
+    }
+}
+
+[Collection(GateIOCollection.Name)]
+public sealed class GateIOFuturesTests
+{
+    private readonly GateIOFixture fixture;
+
+    public GateIOFuturesTests(GateIOFixture fixture) => this.fixture = fixture;
+
+    [Fact]
+    public void Contract_QuotesFromItsSettleStream_AndSellsWithANegativeSize()
+    {
+        var contract = fixture.Private.BusinessObjects.GetSymbol("BTC_USDT.usdt");
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        contract.NewQuote += onQuote;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesBookTicker, "BTC_USDT"), "the futures subscription");
+            fixture.Server.Publish(GateIOWebsocketChannels.FuturesBookTicker, "BTC_USDT", new JsonObject { ["t"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["s"] = "BTC_USDT", ["b"] = "40000.1", ["B"] = 5, ["a"] = "40000.2", ["A"] = 7 });
+            fixture.WaitFor(() => quote != null, "the futures quote");
+            Assert.Equal((40000.1, 5d, 40000.2, 7d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+        }
+        finally
+        {
+            contract.NewQuote -= onQuote;
+        }
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = contract, Account = fixture.Private.BusinessObjects.Accounts.Single(), Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 41000, Quantity = 3, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        var sent = fixture.Server.Orders.Single(o => o.Id == placed.OrderId);
+        Assert.Equal(("futures", "BTC_USDT", "sell", 3d), (sent.Market, sent.Symbol, sent.Side, sent.Amount));
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) != null, "the order");
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        Assert.False(sent.Open);
+    }
+
+    [Fact]
+    public void DemoMode_ConnectsTheTestnetsUsdtFuturesOnly()
+    {
+        var demo = BehindGuardGateIOVendor.CreateConnection(GateIOFixture.ApiKey, GateIOFixture.Secret, "pass", TradingPlatform.BusinessLayer.Integration.Vendor.CONNECTION_DEMO);
+        var result = demo.Connect();
+        try
+        {
+            Assert.True(result.Success, result.Message);
+            Assert.Equal(new[] { "BTC_USDT.usdt" }, demo.BusinessObjects.Symbols.Select(s => s.Id).ToArray());
+        }
+        finally
+        {
+            demo.Disconnect();
+        }
+    }
+}
