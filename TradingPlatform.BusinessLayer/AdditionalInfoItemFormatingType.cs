@@ -12,4 +12,5 @@ public enum AdditionalInfoItemFormatingType
     Default = None,
     /// <summary>An amount in the account's currency.</summary>
     DefaultCurrency = Money,
+    NumberWithSeparator = Double,
 }

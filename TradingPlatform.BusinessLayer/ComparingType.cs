@@ -28,4 +28,5 @@ public enum ComparingType
     Time = DateTime,
     /// <summary>A value that is not a number, sorted as text.</summary>
     NotNumber = String,
+    Text = String,
 }

@@ -13,4 +13,5 @@ public enum OrderStatus
     Rejected = Refused,
     None = Unspecified,
     Open = Opened,
+    Unknown = Unspecified,
 }

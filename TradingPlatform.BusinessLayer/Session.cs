@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// A trading session by times of day (UTC): from the start time up to (not including) the end time; an end at or
 /// before the start runs over midnight.
 /// </summary>
-public class Session : ISession
+public partial class Session : ISession
 {
     public string Name { get; set; }
     public SessionType Type { get; set; }

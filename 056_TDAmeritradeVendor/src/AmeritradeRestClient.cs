@@ -20,13 +20,13 @@ namespace TDAmeritradeVendor
         /// Every request path below replaces this base address's path, so only its scheme, host and
         /// port are kept.
         /// </summary>
-        private static readonly Uri baseUri = new Uri(a.k.넌낡());
+        internal static string baseUri = a.k.넌낡();
 
         /// <summary>
         /// Result is keyed twice, outer then inner, as the service returns it; the date goes out in
         /// the same format used for option-chain dates.
         /// </summary>
-        internal static Dictionary<string, Dictionary<string, TDAmeritradeVendor.RestApi.MarketHours>> GetMarketHours(string token, DateTime date, System.Threading.CancellationToken cancellationToken)
+        internal static Dictionary<string, Dictionary<string, global::TDAmeritradeVendor.RestApi.MarketHours>> GetMarketHours(string token, DateTime date, System.Threading.CancellationToken cancellationToken)
         {
             var query = new NameValueCollection
             {
@@ -34,10 +34,10 @@ namespace TDAmeritradeVendor
                 { a.k.넌낢(), date.ToString(a.k.넌낶()) }
             };
 
-            return Request<Dictionary<string, Dictionary<string, TDAmeritradeVendor.RestApi.MarketHours>>>(HttpMethod.Get, a.k.넌낾(), token, query, cancellationToken);
+            return Request<Dictionary<string, Dictionary<string, global::TDAmeritradeVendor.RestApi.MarketHours>>>(HttpMethod.Get, a.k.넌낾(), token, query, cancellationToken);
         }
 
-        internal static TDAmeritradeVendor.RestApi.AmeritradeInstrument[] SearchInstruments(string symbol, string projection, string token, System.Threading.CancellationToken cancellationToken)
+        internal static global::TDAmeritradeVendor.RestApi.AmeritradeInstrument[] SearchInstruments(string symbol, string projection, string token, System.Threading.CancellationToken cancellationToken)
         {
             var query = new NameValueCollection
             {
@@ -47,18 +47,18 @@ namespace TDAmeritradeVendor
 
             // The response is a map keyed per match; only its values are returned, so an empty map
             // gives an empty array.
-            var instruments = Request<Dictionary<string, TDAmeritradeVendor.RestApi.AmeritradeInstrument>>(HttpMethod.Get, a.k.넌냐(), token, query, cancellationToken);
+            var instruments = Request<Dictionary<string, global::TDAmeritradeVendor.RestApi.AmeritradeInstrument>>(HttpMethod.Get, a.k.넌냐(), token, query, cancellationToken);
 
             return instruments.Values.ToArray();
         }
 
-        internal static TDAmeritradeVendor.RestApi.AmeritradeInstrument[] GetInstrument(string identifier, string token, System.Threading.CancellationToken cancellationToken)
+        internal static global::TDAmeritradeVendor.RestApi.AmeritradeInstrument[] GetInstrument(string identifier, string token, System.Threading.CancellationToken cancellationToken)
         {
             // The identifier is appended to the path as is, with no escaping.
-            return Request<TDAmeritradeVendor.RestApi.AmeritradeInstrument[]>(HttpMethod.Get, a.k.넌냝() + identifier, token, null, cancellationToken);
+            return Request<global::TDAmeritradeVendor.RestApi.AmeritradeInstrument[]>(HttpMethod.Get, a.k.넌냝() + identifier, token, null, cancellationToken);
         }
 
-        internal static TDAmeritradeVendor.RestApi.OptionChain GetOptionChain(string symbol, string token, DateTime? expirationDate, double strike, string optionType,
+        internal static global::TDAmeritradeVendor.RestApi.OptionChain GetOptionChain(string symbol, string token, DateTime? expirationDate, double strike, string optionType,
             System.Threading.CancellationToken cancellationToken)
         {
             var query = new NameValueCollection
@@ -83,53 +83,53 @@ namespace TDAmeritradeVendor
             if (!string.IsNullOrEmpty(optionType))
                 query.Add(a.k.넌냱(), optionType);
 
-            return Request<TDAmeritradeVendor.RestApi.OptionChain>(HttpMethod.Get, a.k.넌냠(), token, query, cancellationToken);
+            return Request<global::TDAmeritradeVendor.RestApi.OptionChain>(HttpMethod.Get, a.k.넌냠(), token, query, cancellationToken);
         }
 
-        internal static TDAmeritradeVendor.RestApi.UserPrincipal GetUserPrincipal(string token, System.Threading.CancellationToken cancellationToken)
+        internal static global::TDAmeritradeVendor.RestApi.UserPrincipal GetUserPrincipal(string token, System.Threading.CancellationToken cancellationToken)
         {
             var query = new NameValueCollection
             {
                 { a.k.넌낔(), a.k.넌냩() }
             };
 
-            return Request<TDAmeritradeVendor.RestApi.UserPrincipal>(HttpMethod.Get, a.k.넌냗(), token, query, cancellationToken);
+            return Request<global::TDAmeritradeVendor.RestApi.UserPrincipal>(HttpMethod.Get, a.k.넌냗(), token, query, cancellationToken);
         }
 
-        internal static TDAmeritradeVendor.RestApi.SecuritiesAccount[] GetAccounts(string token, string fields, System.Threading.CancellationToken cancellationToken)
+        internal static global::TDAmeritradeVendor.RestApi.SecuritiesAccount[] GetAccounts(string token, string fields, System.Threading.CancellationToken cancellationToken)
         {
             var query = new NameValueCollection
             {
                 { a.k.넌낔(), fields }
             };
 
-            var items = Request<TDAmeritradeVendor.RestApi.AccountsResponceItem[]>(HttpMethod.Get, a.k.넌냿(), token, query, cancellationToken);
+            var items = Request<global::TDAmeritradeVendor.RestApi.AccountsResponceItem[]>(HttpMethod.Get, a.k.넌냿(), token, query, cancellationToken);
 
             // Each response item wraps one account; a null wrapper would throw here.
             return items.Select((q) => q.SecuritiesAccount).ToArray();
         }
 
-        internal static TDAmeritradeVendor.RestApi.AmeritradeOrder[] GetOrders(string token, System.Threading.CancellationToken cancellationToken)
+        internal static global::TDAmeritradeVendor.RestApi.AmeritradeOrder[] GetOrders(string token, System.Threading.CancellationToken cancellationToken)
         {
-            return Request<TDAmeritradeVendor.RestApi.AmeritradeOrder[]>(HttpMethod.Get, a.k.넌낫(), token, null, cancellationToken);
+            return Request<global::TDAmeritradeVendor.RestApi.AmeritradeOrder[]>(HttpMethod.Get, a.k.넌낫(), token, null, cancellationToken);
         }
 
         /// <summary>
         /// Send returns nothing, so success is only the absence of an exception; a rejected order
         /// throws with the service's error text when it can be read.
         /// </summary>
-        internal static void PlaceOrder(string _accountIdentifier, TDAmeritradeVendor.RestApi.AmeritradeOrder _order,
+        internal static void PlaceOrder(string _accountIdentifier, global::TDAmeritradeVendor.RestApi.AmeritradeOrder _order,
             string _token, System.Threading.CancellationToken _cancellationToken)
         {
-            Send<TDAmeritradeVendor.RestApi.AmeritradeOrder>(HttpMethod.Post,
+            Send<global::TDAmeritradeVendor.RestApi.AmeritradeOrder>(HttpMethod.Post,
                 a.k.넌넊() + _accountIdentifier + a.k.넌냃(),
                 _token, _order, _cancellationToken);
         }
 
         internal static void ReplaceOrder(string _accountIdentifier, string _orderIdentifier,
-            TDAmeritradeVendor.RestApi.AmeritradeOrder _order, string _token, System.Threading.CancellationToken _cancellationToken)
+            global::TDAmeritradeVendor.RestApi.AmeritradeOrder _order, string _token, System.Threading.CancellationToken _cancellationToken)
         {
-            Send<TDAmeritradeVendor.RestApi.AmeritradeOrder>(HttpMethod.Put,
+            Send<global::TDAmeritradeVendor.RestApi.AmeritradeOrder>(HttpMethod.Put,
                 a.k.넌넊() + _accountIdentifier + a.k.넌냒() + _orderIdentifier,
                 _token, _order, _cancellationToken);
         }
@@ -144,7 +144,7 @@ namespace TDAmeritradeVendor
                 token, null, cancellationToken);
         }
 
-        internal static TDAmeritradeVendor.RestApi.CandleList GetPriceHistory(string symbol, string periodType, string frequencyType, int frequency,
+        internal static global::TDAmeritradeVendor.RestApi.CandleList GetPriceHistory(string symbol, string periodType, string frequencyType, int frequency,
             long startDate, long endDate, string token, System.Threading.CancellationToken cancellationToken)
         {
             // Start and end are passed through as numbers with no check that start comes before
@@ -159,10 +159,10 @@ namespace TDAmeritradeVendor
             };
 
             // The symbol sits inside the path between two fixed segments and is not escaped.
-            return Request<TDAmeritradeVendor.RestApi.CandleList>(HttpMethod.Get, a.k.넌냦() + symbol + a.k.넌냳(), token, query, cancellationToken);
+            return Request<global::TDAmeritradeVendor.RestApi.CandleList>(HttpMethod.Get, a.k.넌냦() + symbol + a.k.넌냳(), token, query, cancellationToken);
         }
 
-        internal static TDAmeritradeVendor.RestApi.Transaction[] GetTransactions(string accountIdentifier, DateTime from, DateTime to, string token,
+        internal static global::TDAmeritradeVendor.RestApi.Transaction[] GetTransactions(string accountIdentifier, DateTime from, DateTime to, string token,
             System.Threading.CancellationToken cancellationToken)
         {
             // From and to share one format, which differs from the one used for market hours and
@@ -173,7 +173,7 @@ namespace TDAmeritradeVendor
                 { a.k.넌넃(), to.ToString(a.k.냒()) }
             };
 
-            return Request<TDAmeritradeVendor.RestApi.Transaction[]>(HttpMethod.Get,
+            return Request<global::TDAmeritradeVendor.RestApi.Transaction[]>(HttpMethod.Get,
                 a.k.넌넊() + accountIdentifier + a.k.넌넋(),
                 token, query, cancellationToken);
         }
@@ -247,7 +247,7 @@ namespace TDAmeritradeVendor
             // otherwise the reason phrase or status is used.
             if (response.Content.Headers.ContentType?.MediaType == a.k.넌냍())
             {
-                var error = response.Content.ReadFromJsonAsync<TDAmeritradeVendor.RestApi.AmeritradeWebRequestError>(cancellationToken);
+                var error = response.Content.ReadFromJsonAsync<global::TDAmeritradeVendor.RestApi.AmeritradeWebRequestError>(cancellationToken);
                 throw new Exception(error.Result.error);
             }
             throw new Exception(response.ReasonPhrase ?? response.StatusCode.ToString());

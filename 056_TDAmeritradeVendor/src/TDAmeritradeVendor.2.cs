@@ -51,7 +51,7 @@ public sealed partial class TDAmeritradeVendor : Vendor
             if (!double.TryParse(strikeString.Substring(7,strikeString.Length-7), NumberStyles.Float, CultureInfo.InvariantCulture, out var strik))
                 return null;
 
-            var response = global::RestApi.GetOptionChain(opt_values[0], Host, expirationDate, strik, typeOption, CancellationToken.None);
+            var response = AmeritradeRestClient.GetOptionChain(opt_values[0], Host, expirationDate, strik, typeOption, CancellationToken.None);
 
             if (response == null)
                 return null;
@@ -65,7 +65,7 @@ public sealed partial class TDAmeritradeVendor : Vendor
             // and a put with the same key cannot be told apart here. The match is made against
             // requestParameters.Exchange, not against an exchange name, which means the caller has
             // to pass in that field the same value the option chain reports in expirationDate.
-            var strikeInfo = response.callExpDateMap.Values.Union(response.putExpDateMap.Values).SelectMany(x => x).SelectMany(x => x).FirstOrDefault(x => x.expirationDate == requestParameters.Exchange);
+            var strikeInfo = response.callExpDateMap.Values.Union(response.putExpDateMap.Values).SelectMany(x => x.Values).SelectMany(x => x).FirstOrDefault(x => x.expirationDate == requestParameters.Exchange);
 
             if (strikeInfo == null)
                 return null;
@@ -99,7 +99,7 @@ public sealed partial class TDAmeritradeVendor : Vendor
         {
             // The futures id is sent with its leading slash intact. Only the first match is used,
             // so if the search returns several results, every one after the first is ignored.
-            var instr = global::RestApi.SymbolLookup(requestParameters.SymbolId, "symbol-search", Host, CancellationToken.None).FirstOrDefault();
+            var instr = AmeritradeRestClient.SearchInstruments(requestParameters.SymbolId, "symbol-search", Host, CancellationToken.None).FirstOrDefault();
 
             if (instr == null)
                 return null;
@@ -133,7 +133,7 @@ public sealed partial class TDAmeritradeVendor : Vendor
 
         if (requestParameters.SymbolId.Contains('/'))
         {
-            var instr = global::RestApi.SymbolLookup(requestParameters.SymbolId, "symbol-search", Host, CancellationToken.None).FirstOrDefault();
+            var instr = AmeritradeRestClient.SearchInstruments(requestParameters.SymbolId, "symbol-search", Host, CancellationToken.None).FirstOrDefault();
 
             if (instr == null)
                 return null;
@@ -165,7 +165,7 @@ public sealed partial class TDAmeritradeVendor : Vendor
             return symbolInfo;
         }
 
-        var instrument = global::RestApi.SymbolLookup(requestParameters.SymbolId, "fundamental", Host, CancellationToken.None).FirstOrDefault();
+        var instrument = AmeritradeRestClient.SearchInstruments(requestParameters.SymbolId, "fundamental", Host, CancellationToken.None).FirstOrDefault();
 
         if (instrument == null)
             return null;

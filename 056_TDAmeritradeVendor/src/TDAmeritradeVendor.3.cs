@@ -8,7 +8,7 @@ namespace TDAmeritradeVendor
     using System.Threading.Tasks;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
-    using Utils;
+    using TradingPlatform.BusinessLayer.Utils;
 
     public sealed partial class TDAmeritradeVendor : Vendor
     {

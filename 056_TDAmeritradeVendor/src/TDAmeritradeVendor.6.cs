@@ -9,9 +9,9 @@ using TDAmeritradeVendor.RestApi;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
-using OrderSide = TradingPlatform.BusinessLayer.OrderSide;
+using OrderSide = TradingPlatform.BusinessLayer.Side;
 using OrderStatus = TradingPlatform.BusinessLayer.OrderStatus;
-using OrderTimeInForce = TradingPlatform.BusinessLayer.OrderTimeInForce;
+using OrderTimeInForce = TradingPlatform.BusinessLayer.TimeInForce;
 using OrderType = TradingPlatform.BusinessLayer.OrderType;
 
 namespace TDAmeritradeVendor

@@ -77,7 +77,7 @@ namespace TDAmeritradeVendor
 
             // Every candle becomes one bar; no filtering on time is applied here, unlike the
             // futures path.
-            return response.candles.Select(c => new HistoryItemBar(c)).ToList<IHistoryItem>();
+            return response.candles.Select(c => ToHistoryItemBar(c)).ToList<IHistoryItem>();
         }
         private IList<IHistoryItem> F_LoadHistory(HistoryRequestParameters requestParameters, RestApi.AmeritradeInstrument instrument)
         {
@@ -109,7 +109,7 @@ namespace TDAmeritradeVendor
             }
             // Only the part of the symbol id before the first ':' is parsed. A parse failure
             // returns empty without sending any request.
-            var symbolAndExpire = FutureInformation.Parse3(requestParameters.SymbolId.Split(':')[0]);
+            var symbolAndExpire = SymbolInfo.Parse(requestParameters.SymbolId.Split(':')[0]);
             if (symbolAndExpire == null)
             {
                 return new List<IHistoryItem>();
@@ -118,7 +118,7 @@ namespace TDAmeritradeVendor
             // The request id comes from the shared counter, so it never collides with subscription
             // request ids. Response starts as an empty list so that a timeout or cancellation
             // still returns a non-null list.
-            var waiter = new ResponseWaiter<List<IHistoryItem>>(Interlocked.Increment(ref _id))
+            var waiter = new ResponseWaiter<List<IHistoryItem>>(Interlocked.Increment(ref _requestId))
             {  Response = new List<IHistoryItem>() };
             // The first account and the streamer app id identify the session. The futures root is
             // sent with a leading '/', and any expiry part of the parsed symbol is not included.
@@ -160,7 +160,7 @@ namespace TDAmeritradeVendor
                 // Bars whose right time parses to DateTime.MinValue are discarded. Rows are
                 // appended to the waiter's list, and the finish flag is set after the append so
                 // the waiting caller sees the full batch.
-                waiter.Response.AddRange(response.Select(c => new HistoryItemBar((JToken)c)).Where(c => c.TimeRight != DateTime.MinValue));
+                waiter.Response.AddRange(response.Select(c => ToHistoryItemBar((JToken)c)).Where(c => c.TimeRight != DateTime.MinValue));
                 waiter.isFinish = true;
             }
         }
@@ -295,7 +295,7 @@ namespace TDAmeritradeVendor
             {
                 service = service,
                 command = "SUBS",
-                requestid = Interlocked.Increment(ref _id),
+                requestid = Interlocked.Increment(ref _requestId),
                 account = _principal.accounts[0].accountId,
                 source = _principal.streamerInfo.appId,
                 parameters = new SubscribeParamers()

@@ -91,7 +91,7 @@ namespace TDAmeritradeVendor
             if (accessTokenSetting?.Value is OAuthResult token) _accessToken = token.AccessToken;
             if (string.IsNullOrEmpty(_accessToken)) return ConnectionResult.CreateFail(Resources.CHECKED8, null);
             connectRequestParameters.ConnectingProgress.Report(loc._(Resources.DUPLICATIT, null, Resources.LOCGROUP));
-            _userPrincipal = ApiClient.GetUserPrincipal(_accessToken, connectRequestParameters.CancellationToken);
+            _userPrincipal = AmeritradeRestClient.GetUserPrincipal(_accessToken, connectRequestParameters.CancellationToken);
             connectRequestParameters.ConnectingProgress.Report(loc._(Resources.BEGINCONNE, null, Resources.LOCGROUP));
 
             var isDelayedSetting = connectRequestParameters.ConnectionSettings.GetItemByPath(SettingsAuth, Resources.ISDELAYED);
@@ -267,7 +267,7 @@ namespace TDAmeritradeVendor
             foreach (var date in Enumerable.Range(0, 7).Select(a => DateTime.UtcNow.Date.AddDays(a - 3)).ToArray())
             {
                 if (token.IsCancellationRequested) return result;
-                var symbolSchedule = ApiClient.GetMarketHours(_accessToken, date, token);
+                var symbolSchedule = AmeritradeRestClient.GetMarketHours(_accessToken, date, token);
                 // A day with no schedule is skipped, not treated as an error.
                 if (symbolSchedule == null) continue;
                 foreach (var marketHours in symbolSchedule.Values.SelectMany(a => a.Values).ToArray())

@@ -219,6 +219,10 @@ public class LocalServer : IDisposable
                 read += n;
             }
 
+            // A body sent in chunks (no Content-Length, e.g. HttpClient's JsonContent): read chunk by chunk.
+            if (headers.TryGetValue("transfer-encoding", out var te) && te.Contains("chunked", StringComparison.OrdinalIgnoreCase))
+                (body, read) = ReadChunked(stream);
+
             HttpResponseData response;
             try
             {
@@ -275,6 +279,30 @@ public class LocalServer : IDisposable
         }
 
         return (first[0], first[1], headers);
+    }
+
+    private static (byte[] Body, int Length) ReadChunked(Stream stream)
+    {
+        var all = new MemoryStream();
+        while (true)
+        {
+            var line = new StringBuilder();
+            int c;
+            while ((c = stream.ReadByte()) >= 0 && c != '\n')
+                if (c != '\r') line.Append((char)c);
+            var size = int.Parse(line.ToString().Split(';')[0].Trim(), System.Globalization.NumberStyles.HexNumber);
+            var chunk = new byte[size + 2];
+            var got = 0;
+            while (got < chunk.Length)
+            {
+                var n = stream.Read(chunk, got, chunk.Length - got);
+                if (n == 0) break;
+                got += n;
+            }
+            if (size == 0) break;
+            all.Write(chunk, 0, size);
+        }
+        return (all.ToArray(), (int)all.Length);
     }
 
     public void Dispose()

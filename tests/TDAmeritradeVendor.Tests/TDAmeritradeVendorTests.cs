@@ -1,0 +1,193 @@
+using System.Reflection;
+using System.Xml.Serialization;
+using Newtonsoft.Json.Linq;
+using TDAmeritradeServer;
+using TDAmeritradeVendor.Properties;
+using TDAmeritradeVendor.SocketApi.AccountActivityXmlMessages;
+using Order = TradingPlatform.BusinessLayer.Order;
+using ActivityOrder = TDAmeritradeVendor.SocketApi.AccountActivityXmlMessages.Order;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using Vendor56 = TDAmeritradeVendor.TDAmeritradeVendor;
+
+namespace TDAmeritradeVendor.Tests;
+
+/// <summary>
+/// One broker for all tests: the REST client pointed at it (AmeritradeRestClient.baseUri), its routes named as the
+/// client sends them, and one vendor that took the token on Connect.
+/// </summary>
+public sealed class BrokerFixture : IDisposable
+{
+    public const string Token = "access-token-1";
+    public TDAmeritradeBroker Server { get; } = new(Token);
+    public Vendor56 Vendor { get; } = new();
+    public Exception ConnectFailure { get; }
+    public string Exchange { get; }
+
+    public BrokerFixture()
+    {
+        Core.Instance.Initialize();
+        AmeritradeRestClient.baseUri = Server.HttpUrl;
+        var r = Server.Routes;
+        r.UserPrincipal = a.k.넌냗(); r.Instruments = a.k.넌냐(); r.Accounts = a.k.넌냿(); r.AccountsPrefix = a.k.넌넊();
+        r.OrdersInfix = a.k.넌냒(); r.PlaceSuffix = a.k.넌냃(); r.HistoryPrefix = a.k.넌냦(); r.HistorySuffix = a.k.넌냳();
+        r.SymbolKey = a.k.넌낓(); r.ProjectionKey = a.k.넌낻(); r.FieldsKey = a.k.넌낔(); r.StartKey = a.k.넌낖(); r.EndKey = a.k.넌넃(); r.LoginCommand = a.metodsAndReqsNames.login;
+
+        Exchange = Vendor.GetExchanges(CancellationToken.None)[0].Id;
+        Server.AddInstrument("MSFT", Exchange, "EQUITY", "Microsoft Corp", 384.3, 245.6);
+        ConnectFailure = Record.Exception(() => Vendor.Connect(Parameters(Token)));
+    }
+
+    public static ConnectRequestParameters Parameters(string token) => new(new List<SettingItem>
+    {
+        new SettingItemGroup("SETTINGS_AUTH", new List<SettingItem> { new SettingItemObject(Resources.ACCESSTOKEN, new OAuthResult { AccessToken = token }) })
+    });
+
+    public static T Create<T>(params object[] args) =>
+        (T)Activator.CreateInstance(typeof(T), BindingFlags.Instance | BindingFlags.NonPublic, null, args, null);
+
+    public void Dispose() => Server.Dispose();
+}
+
+public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
+{
+    private readonly BrokerFixture f;
+
+    public TDAmeritradeVendorTests(BrokerFixture fixture) => f = fixture;
+
+    [Fact]
+    public void ConnectTakesThePrincipalWithTheTokenThenStopsAtTheStreamerAddress()
+    {
+        // The part names no connection of its own, so the program lists none from its assembly.
+        Assert.DoesNotContain(Core.Instance.Connections.ConnectionsInfo, i => i.VendorAssembly == typeof(Vendor56).Assembly);
+        Assert.Contains($"GET {a.k.넌냗()}", f.Server.Requests);
+        // The streamer's scheme and path are hidden strings here (markers), so the socket address can't be built.
+        Assert.IsAssignableFrom<ArgumentException>(f.ConnectFailure);
+
+        var refused = Record.Exception(() => new Vendor56().Connect(BrokerFixture.Parameters("wrong")));
+        Assert.Contains("Unauthorized", refused.Message);
+    }
+
+    [Fact]
+    public void NonFixedSymbolThenHistoryBars()
+    {
+        var symbol = f.Vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
+        Assert.Equal(("MSFT", "Microsoft Corp", f.Exchange), (symbol.Name, symbol.Description, symbol.ExchangeId));
+        Assert.Null(f.Vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "ZZZZ" }));
+
+        var t0 = new DateTime(2024, 1, 2, 15, 0, 0, DateTimeKind.Utc);
+        f.Server.Candles["MSFT"] = new() { new(t0, 370, 371, 369, 370.5, 1000), new(t0.AddMinutes(1), 370.5, 372, 370, 371.5, 800), new(t0.AddMinutes(5), 372, 373, 371, 372, 500) };
+        var bars = f.Vendor.LoadHistory(new HistoryRequestParameters
+        {
+            SymbolId = "MSFT", Aggregation = new HistoryAggregationTime(Period.MIN1), FromTime = t0, ToTime = t0.AddMinutes(2)
+        }).Cast<HistoryItemBar>().ToArray();
+        Assert.Equal(new[] { t0, t0.AddMinutes(1) }, bars.Select(b => b.TimeLeft));
+        Assert.Equal((370.5, 372.0, 370.0, 371.5, 800.0), (bars[1].Open, bars[1].High, bars[1].Low, bars[1].Close, bars[1].Volume));
+    }
+
+    [Fact]
+    public void AccountsAndPositions()
+    {
+        f.Server.Cash = 2500;
+        f.Server.Positions["MSFT"] = (10, 4, 101.5);
+        f.Server.Positions["AAPL"] = (3, 3, 180);
+        var account = Assert.Single(f.Vendor.GetAccounts(CancellationToken.None));
+        Assert.Equal((f.Server.AccountId, 2500.0), (account.AccountId, account.Balance));
+
+        var position = Assert.Single(f.Vendor.GetPositions(CancellationToken.None));
+        Assert.Equal(("MSFT", Side.Buy, 6.0, 101.5), (position.SymbolId, position.Side, position.Quantity, position.OpenPrice));
+    }
+
+    [Fact]
+    public void PlaceThenCancelOrder()
+    {
+        f.Vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
+        var account = BrokerFixture.Create<Account>(new MessageAccount { AccountId = f.Server.AccountId }, null);
+        var placed = f.Vendor.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Account = account, SymbolId = "MSFT", Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        var order = Assert.Single(f.Server.Orders.Values);
+        var leg = order["orderLegCollection"][0];
+        Assert.Equal((5.0, "MSFT"), ((double)leg["quantity"], (string)leg["instrument"]["symbol"]));
+
+        var id = (long)order["orderId"];
+        var cancel = new CancelOrderRequestParameters { Order = BrokerFixture.Create<Order>(new MessageOpenOrder("MSFT") { OrderId = id.ToString() }, null) };
+        typeof(Order).GetProperty(nameof(Order.Account)).SetValue(cancel.Order, account);
+        Assert.Equal(TradingOperationResultStatus.Success, f.Vendor.CancelOrder(cancel).Status);
+        Assert.Empty(f.Server.Orders);
+        Assert.Equal(TradingOperationResultStatus.Failure, f.Vendor.CancelOrder(cancel).Status);
+    }
+
+    [Fact]
+    public async Task AccountActivityFillBecomesTrade()
+    {
+        var fill = new OrderFillMessage
+        {
+            ActivityTimestamp = new DateTime(2024, 1, 2, 15, 30, 0, DateTimeKind.Utc),
+            Order = new ActivityOrder { OrderKey = "777", Security = new OrderSecurity { Symbol = "MSFT" } },
+            ExecutionInformation = new ExecutionInformation { ID = "T1", Type = a.k.낒냨(), Quantity = 5, ExecutionPrice = 371.25, Timestamp = new DateTime(2024, 1, 2, 15, 30, 0, DateTimeKind.Utc) }
+        };
+        var xml = new StringWriter();
+        new XmlSerializer(typeof(OrderFillMessage)).Serialize(xml, fill);
+        var entry = new JObject { [a.k.낒냾()] = f.Server.AccountId, [a.k.낒낖()] = a.k.낒냍(), [a.k.낒넆()] = xml.ToString() };
+        var text = new JObject { ["data"] = new JArray(new JObject { ["service"] = Resources.CRCEV_, ["command"] = "SUBS", ["content"] = new JArray(entry) }) }.ToString();
+
+        var trade = new TaskCompletionSource<MessageTrade>(TaskCreationOptions.RunContinuationsAsynchronously);
+        var vendor = new Vendor56();
+        vendor.NewMessage += (_, e) => { if (e.Message is MessageTrade t) trade.TrySetResult(t); };
+        using var cts = new CancellationTokenSource();
+        vendor.OnConnected(cts.Token);
+        // The streamer socket's message handler (the socket itself is not reached here, see Connect).
+        typeof(Vendor56).GetMethod("OnWebSocketMessageReceived", BindingFlags.Instance | BindingFlags.NonPublic)
+            .Invoke(vendor, new object[] { null, new WebSocket4Net.MessageReceivedEventArgs(text) });
+        var t = await trade.Task.WaitAsync(TimeSpan.FromSeconds(10));
+        vendor.Disconnect();
+        Assert.Equal(("T1", "MSFT", "777", Side.Buy, 5.0, 371.25), (t.TradeId, t.SymbolId, t.OrderId, t.Side, t.Quantity, t.Price));
+    }
+    [Fact]
+    public void SearchFindsSymbolsOnListedExchanges()
+    {
+        f.Server.AddInstrument("MSTR", "OTHER EXCHANGE", "EQUITY", "MicroStrategy");
+        var found = f.Vendor.SearchSymbols(new SearchSymbolsRequestParameters
+        {
+            FilterName = "MS", ExchangeIds = new List<string> { f.Exchange },
+            // The asset-type names are hidden strings here, so found symbols come through as Unknown.
+            SymbolTypes = new List<SymbolType> { SymbolType.Indexes, SymbolType.Unknown }
+        });
+        Assert.Equal(new[] { "MSFT" }, found.Select(s => s.Id));
+    }
+
+    [Fact]
+    public async Task QuoteStreamAfterSubscribe()
+    {
+        var vendor = new Vendor56();
+        var flags = BindingFlags.Instance | BindingFlags.NonPublic;
+        typeof(Vendor56).GetField("_accessToken", flags).SetValue(vendor, BrokerFixture.Token);
+        vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
+        // What Connect does past the streamer address it can't build here: the socket to the streamer, wired to the
+        // vendor's handler, and the principal.
+        var socket = new WebSocket4Net.WebSocket(f.Server.WsUrl("/ws"));
+        var handler = typeof(Vendor56).GetMethod("OnWebSocketMessageReceived", flags);
+        socket.MessageReceived += (s, e) => handler.Invoke(vendor, new[] { s, e });
+        var opened = new TaskCompletionSource(TaskCreationOptions.RunContinuationsAsynchronously);
+        socket.Opened += (_, _) => opened.TrySetResult();
+        socket.Open();
+        await opened.Task.WaitAsync(TimeSpan.FromSeconds(10));
+        typeof(Vendor56).GetField("_webSocket", flags).SetValue(vendor, socket);
+        typeof(Vendor56).GetField("_userPrincipal", flags).SetValue(vendor,
+            AmeritradeRestClient.GetUserPrincipal(BrokerFixture.Token, CancellationToken.None));
+
+        var quote = new TaskCompletionSource<Quote>(TaskCreationOptions.RunContinuationsAsynchronously);
+        vendor.NewMessage += (_, e) => { if (e.Message is Quote q) quote.TrySetResult(q); };
+        using var cts = new CancellationTokenSource();
+        vendor.OnConnected(cts.Token);
+        vendor.SubscribeSymbol(new SubscribeQuotesParameters { SymbolId = "MSFT", SubscribeType = SubscribeQuoteType.Quote });
+        await Task.Run(() => SpinWait.SpinUntil(() => f.Server.Subscriptions.GetValueOrDefault("LEVELONE_QUOTES") == "MSFT", 10000));
+        f.Server.Publish("LEVELONE_QUOTES", new JObject { ["symbol"] = "MSFT", ["BID"] = 371.1, ["ASK"] = 371.3, ["BID_SIZE"] = 300, ["ASK_SIZE"] = 200 });
+        var q = await quote.Task.WaitAsync(TimeSpan.FromSeconds(10));
+        vendor.Disconnect();
+        Assert.Equal(("MSFT", 371.1, 300.0, 371.3, 200.0), (q.SymbolId, q.Bid, q.BidSize, q.Ask, q.AskSize));
+    }
+}
