@@ -13,4 +13,6 @@ public enum DeltaCalculationType
     NoDelta,
     /// <summary>Change given as an absolute price difference.</summary>
     Absolute = 200,
+    /// <summary>Delta from each trade on its own (036 sets it on its symbols).</summary>
+    INDIVIDUAL = 300,
 }

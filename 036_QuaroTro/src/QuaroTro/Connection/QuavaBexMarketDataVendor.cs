@@ -1,4 +1,4 @@
-namespace QuaroTro.Connection { using System.Collections.Generic; using TradingPlatform.BusinessLayer; using TradingPlatform.BusinessLayer.Integration; using QuaroTro.API; using System; using System.Threading; using System.Linq; using System.Collections.Concurrent; using Strings = a.n;
+namespace QuaroTro.Connection { using System.Collections.Generic; using TradingPlatform.BusinessLayer; using TradingPlatform.BusinessLayer.Integration; using global::QuaroTro.API; using global::QuaroTro.API.Models; using System; using System.Threading; using System.Linq; using System.Collections.Concurrent; using Strings = a.n;
     /// <summary>
     /// Market-data vendor that keeps the loaded markets keyed by market id and turns client stream
     /// callbacks into terminal messages.

@@ -8,6 +8,7 @@ using System.Threading;
 using TradingPlatform.BusinessLayer;
 using SuperSocket.ClientEngine;
 using WebSocket4Net;
+using ErrorEventArgs = SuperSocket.ClientEngine.ErrorEventArgs;
 using TradingPlatform.BusinessLayer.Integration;
 using QuaroTro.API.Messages;
 

@@ -1,0 +1,58 @@
+// The part's absent market-data models, enums, handler delegates and converter, written from their callers in
+// QuavaBexMarketDataVendor and the models of API/Models.
+using System.Text.Json.Serialization;
+using QuaroTro.API.Models;
+using TradingPlatform.BusinessLayer;
+
+namespace QuaroTro.API
+{
+    [JsonConverter(typeof(JsonStringEnumConverter))]
+    internal enum QuavaBexSide { Long, Short }
+
+    [JsonConverter(typeof(JsonStringEnumConverter))]
+    internal enum QuavaBexProductType { Spot, Perpetual }
+
+    internal class QuavaBexMarket
+    {
+        [JsonPropertyName("id")] public string Id { get; set; }
+        [JsonPropertyName("base")] public string BaseCurrency { get; set; }
+        [JsonPropertyName("quote")] public string QuoteCurrency { get; set; }
+        [JsonPropertyName("product_type")] public QuavaBexProductType? ProductType { get; set; }
+        [JsonPropertyName("min_order")] public double? MinOrder { get; set; }
+        [JsonPropertyName("min_tick")] public double? MinTick { get; set; }
+    }
+
+    /// <summary>A bar as the vendor reads it: the candle data of QuavaBexCandleData.</summary>
+    internal class QuavaBexCandle : QuavaBexCandleData { }
+
+    /// <summary>The market-info push: the ticker model's fields.</summary>
+    internal class QuavaBexMarketInfo : QuavaBexTicker { }
+
+    internal class QuavaBexQuote
+    {
+        [JsonPropertyName("bid")] public double BidPrice { get; set; }
+        [JsonPropertyName("bid_size")] public double BidSize { get; set; }
+        [JsonPropertyName("ask")] public double AskPrice { get; set; }
+        [JsonPropertyName("ask_size")] public double AskSize { get; set; }
+        [JsonPropertyName("timestamp")] public long Timestamp;
+        public DateTime Time => DateTimeOffset.FromUnixTimeMilliseconds(Timestamp / 1000).UtcDateTime;
+    }
+
+    internal delegate void QuavaBexTradeHandler(QuavaBexMarket market, QuavaBexTrade trade);
+    internal delegate void QuavaBexQuoteHandler(QuavaBexMarket market, QuavaBexQuote quote);
+    internal delegate void QuavaBexOrderBookHandler(QuavaBexMarket market, QuavaBexOrderBook orderBook);
+    internal delegate void QuavaBexMarketInfoHandler(QuavaBexMarket market, QuavaBexMarketInfo info, bool includePrices);
+    internal delegate void QuavaBexMessageHandler(string message);
+
+    internal static class QuavaBexConverter
+    {
+        internal static AggressorFlag ToAggressorFlag(QuavaBexSide side) => side == QuavaBexSide.Long ? AggressorFlag.Buy : AggressorFlag.Sell;
+
+        /// <summary>The candle period as the request names it: the period's length in seconds.</summary>
+        internal static string ToCandlePeriod(Period period) => ((long)period.Duration.TotalSeconds).ToString();
+
+        internal static SymbolType ToSymbolType(QuavaBexProductType type) => type == QuavaBexProductType.Perpetual ? SymbolType.Swap : SymbolType.Crypto;
+
+        internal static string GetDescription(QuavaBexMarket market) => $"{market.BaseCurrency}/{market.QuoteCurrency}";
+    }
+}
