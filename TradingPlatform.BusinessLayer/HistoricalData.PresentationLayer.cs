@@ -10,7 +10,12 @@ public enum IndicatorCalculationBehavior
 /// <summary>A history item added to or changed in a history.</summary>
 public class HistoryEventArgs : EventArgs
 {
-    public IHistoryItem HistoryItem { get; }
+    public IHistoryItem HistoryItem { get; set; }
+
+    /// <summary>Set by a history processor when the updated item's volume analysis must be calculated again.</summary>
+    public bool ResetVolumeAnalysisRequired { get; set; }
+
+    public HistoryEventArgs() { }
 
     public HistoryEventArgs(IHistoryItem historyItem)
     {

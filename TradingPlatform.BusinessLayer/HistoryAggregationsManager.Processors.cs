@@ -7,11 +7,28 @@ public sealed partial class HistoryAggregationsManager
     {
         HistoryProcessor processor = parameters?.Aggregation switch
         {
-            HistoryAggregationTime => new TimeBarsHistoryProcessor(),
-            _ => throw new NotSupportedException($"No history processor for {parameters?.Aggregation?.Name}")
+            HistoryAggregationTime and not (HistoryAggregationKagi or HistoryAggregationLineBreak or HistoryAggregationPointsAndFigures) => new TimeBarsHistoryProcessor(),
+            null => throw new NotSupportedException("No history processor without an aggregation"),
+            _ => CreatePartProcessor(parameters.Aggregation) ?? throw new NotSupportedException($"No history processor for {parameters.Aggregation.Name}")
         };
         processor.Initialize(parameters);
         return processor;
+    }
+
+    /// <summary>
+    /// The part processor for an aggregation, found in the program's part assemblies by name (HistoryAggregationX is built
+    /// by HistoryProcessorX; reading the types runs none of them) and created by its parameterless constructor.
+    /// </summary>
+    private static HistoryProcessor CreatePartProcessor(HistoryAggregation aggregation)
+    {
+        const string aggregationPrefix = nameof(HistoryAggregation);
+        var name = aggregation.GetType().Name;
+        if (!name.StartsWith(aggregationPrefix, StringComparison.Ordinal))
+            return null;
+        var processorName = nameof(HistoryProcessor) + name.Substring(aggregationPrefix.Length);
+        PartsLoader.LoadParts();
+        var type = PartsLoader.FindTypes<HistoryProcessor>().FirstOrDefault(t => t.Name == processorName && !t.IsAbstract);
+        return type == null ? null : (HistoryProcessor)Activator.CreateInstance(type, nonPublic: true);
     }
 }
 

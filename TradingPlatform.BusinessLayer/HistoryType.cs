@@ -10,6 +10,10 @@ public enum HistoryType
     Mark,
     Midpoint,
     DOM_Quote = BidAsk,
+    MarkPrice = Mark,
+    MidPoint = Midpoint,
+    /// <summary>Tick items as the source stores them (bid/ask ticks), not a price stream of bars.</summary>
+    Tick = 6,
     /// <summary>Bars the source builds itself (e.g. crypto bars), not built from trades here.</summary>
     Bar = 100,
 }

@@ -12,4 +12,6 @@ public enum SubscribeQuoteType
     LevelLast = Last,
     MarkPrice = Mark,
     Trade = Last,
+    LastTrade = Last,
+    Level2Quote = Level2,
 }

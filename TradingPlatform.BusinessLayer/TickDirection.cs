@@ -6,4 +6,10 @@ public enum TickDirection
     None,
     Up,
     Down,
+
+    // The same directions under the names other callers use.
+    PlusTick = Up,
+    MinusTick = Down,
+    NoChanged = None,
+    Unknown = None,
 }

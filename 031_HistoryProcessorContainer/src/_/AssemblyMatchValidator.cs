@@ -12,7 +12,7 @@ namespace 냭
         [MethodImpl(MethodImplOptions.AggressiveInlining)]
         internal static void Validate(Assembly first, Assembly second)
         {
-            if (first.GetProductName() != second.GetProductName()) Environment.Exit(0);
+            if (first.GetProduct() != second.GetProduct()) Environment.Exit(0);
             if (first.GetVersion() != second.GetVersion()) Environment.Exit(0);
         }
     }

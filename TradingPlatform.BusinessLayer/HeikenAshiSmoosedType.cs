@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum HeikenAshiSmoosedType
+{
+    SMA,
+    EMA2,
+    LWMA,
+    HChLSmoother,
+}

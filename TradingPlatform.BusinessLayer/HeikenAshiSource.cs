@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum HeikenAshiSource
+{
+    Tick,
+    Min,
+    Volume,
+}

@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum SessionStatus
+{
+    PreSessionStart,
+    RegularSessionStart,
+    RegularSessionEnd,
+    EarlySessionEnd,
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum VwapDataType
+{
+    Trades,
+    VolumeBased,
+    TimeBased,
+}

@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+public enum VwapStdCalculationType
+{
+    StandardDeviation,
+    VWAPVariance,
+}
