@@ -6,7 +6,7 @@ namespace TradingPlatform.BusinessLayer;
 /// One session of a sessions template: it opens and closes at times of day (in the template's time zone) on the given
 /// days; a close before the open ends the session on the next day.
 /// </summary>
-public class CustomSession
+public partial class CustomSession
 {
     public string Name { get; set; }
     public SessionType Type { get; set; }

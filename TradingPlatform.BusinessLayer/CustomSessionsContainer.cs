@@ -31,5 +31,8 @@ public class CustomSessionsContainer : ISessionsContainer
         return Interval<DateTime>.Empty;
     }
 
+    public ISession GetSessionForDate(DateTime utc) =>
+        this.Sessions.FirstOrDefault(s => s.IsActive && !s.GetIntervalContaining(utc).IsEmpty);
+
     public override string ToString() => this.Name;
 }

@@ -14,4 +14,7 @@ public interface ISessionsContainer
 
     /// <summary>The range (UTC) of the active session that holds the time, or an empty range.</summary>
     Interval<DateTime> GetSessionInterval(DateTime utc);
+
+    /// <summary>The active session that holds the time (UTC), or null; the same object for every time it holds.</summary>
+    ISession GetSessionForDate(DateTime utc);
 }

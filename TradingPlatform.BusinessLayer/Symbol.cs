@@ -89,6 +89,7 @@ public partial class Symbol
         this.TickSize = message.TickSize;
         this.VariableTickList = message.VariableTickList;
         this.HistoryMetadata = message.HistoryMetadata;
+        this.DeltaCalculationType = message.DeltaCalculationType;
         if (message.ProductAssetId != null)
             this.Product = this.Connection?.BusinessObjects.GetOrCreateAsset(message.ProductAssetId) ?? new Asset(message.ProductAssetId);
         if (message.QuotingCurrencyAssetID != null)

@@ -5,6 +5,7 @@ namespace AuthenticodeExaminer;
 public enum SignatureCheckResult
 {
     Valid = 0,
+    AllSignaturesVerified = 0,
     Success = 0,
     NoSignature = unchecked((int)0x800B0100),
     BadDigest = unchecked((int)0x80096010),
@@ -16,4 +17,5 @@ public enum SignatureCheckResult
     RevokedCertificate = unchecked((int)0x800B010C),
     ExpiredCertificate = unchecked((int)0x800B0101),
     BadSignature = unchecked((int)0x80096001),
+    InvalidChain = unchecked((int)0x800B010A),
 }

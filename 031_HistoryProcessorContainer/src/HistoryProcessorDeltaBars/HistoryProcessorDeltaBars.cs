@@ -377,7 +377,7 @@ public sealed class HistoryProcessorDeltaBars : HistoryProcessor
     {
         // In Tick mode the trade side comes from the tick direction, not the exchange aggressor
         // flag.
-        if (_method == DeltaCalculationType.Tick)
+        if (_method == DeltaCalculationType.TickDirection)
         {
             flag = Symbol.ConvertTickDirection(direction);
         }

@@ -1,7 +1,7 @@
 using CsvHelper;
 using CsvHelper.Configuration;
-using Quantower.API.Client.Business.Http;
-using Quantower.API.Client.Models.Cache;
+using HistoryGateway.Client.Business.Http;
+using HistoryGateway.Client.Models.Cache;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-using Quantower.API.Client.Business.Http;
+using HistoryGateway.Client.Business.Http;
 using System;
 using System.Collections.Generic;
 using System.IO;

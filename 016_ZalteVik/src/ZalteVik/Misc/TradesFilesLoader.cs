@@ -1,9 +1,9 @@
 namespace ZalteVik.Misc
 {
     using CsvHelper;
-    using Quantower.API.Client;
-    using Quantower.API.Client.Business.Http;
-    using Quantower.API.Client.Models.Cache;
+    using HistoryGateway.Client;
+    using HistoryGateway.Client.Business.Http;
+    using HistoryGateway.Client.Models.Cache;
     using System;
     using System.Collections.Generic;
     using System.Globalization;
