@@ -74,8 +74,15 @@ internal static class History
     public static void RemoveEmptyVendorFolder(string vendorName)
     {
         var folder = Path.Combine(TradingPlatform.BusinessLayer.Utils.Const.TEMP_PATH, vendorName);
-        if (Directory.Exists(folder) && !Directory.EnumerateFileSystemEntries(folder).Any())
-            Directory.Delete(folder);
+        try
+        {
+            if (Directory.Exists(folder) && !Directory.EnumerateFileSystemEntries(folder).Any())
+                Directory.Delete(folder);
+        }
+        catch (IOException)
+        {
+            // Tests of other classes run at the same time and may remove or fill the folder first.
+        }
     }
 
     public static void WaitFor(Func<bool> condition, string what, int seconds = 20)
