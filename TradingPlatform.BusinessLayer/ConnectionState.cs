@@ -19,4 +19,6 @@ public enum ConnectionState
     Cancelled = 8,
     Error,
     ConnectionOpen = Connected,
+    // a default connection that opens in the connection wizard (028)
+    Wizard = 10,
 }

@@ -10,6 +10,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace CryptoComVendor
 {
+	using Core = TradingPlatform.BusinessLayer.Core;
 	/// <summary>
 	/// Platform entry point for the exchange. It builds one composite protocol vendor per
 	/// connection from the selected environment and markets, then forwards every platform call to

@@ -1,0 +1,56 @@
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace CryptoComVendor.Protocol.V2
+{
+    /// <summary>
+    /// A market client the live Connect puts into the composite (the composite's InnerVendor under the name
+    /// CryptoComVendor.cs uses), with the per-client calls TradingCompositeVendor makes.
+    /// </summary>
+    internal abstract class IInterpreter : global::Core.InnerVendor
+    {
+        public abstract ExchangeSymbol GetSymbol(string symbolId);
+        public override bool ContainsSymbol(string symbolId) => GetSymbol(symbolId) != null;
+        public virtual IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters, int progressFrom, int progressTo) => base.GetTrades(parameters) ?? new List<MessageTrade>();
+        public virtual IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters, int progressFrom, int progressTo) => base.GetOrdersHistory(parameters) ?? new List<MessageOrderHistory>();
+    }
+
+    /// <summary>The composite CryptoComVendor.cs builds: Core's CompositeVendor over market clients.</summary>
+    internal class CompositeVendor : global::Core.CompositeVendor
+    {
+        protected readonly List<IInterpreter> clients;
+
+        public CompositeVendor(params IInterpreter[] vendors) : base(vendors)
+        {
+            this.clients = vendors.ToList();
+        }
+
+        protected bool TryGetClient(string symbolId, out IInterpreter client)
+        {
+            client = TryGetVendor(symbolId, out var vendor) ? vendor as IInterpreter : null;
+            return client != null;
+        }
+    }
+
+    /// <summary>A symbol of one market client.</summary>
+    internal class ExchangeSymbol
+    {
+        public string Id { get; set; }
+    }
+
+    /// <summary>A market client that trades (the type GetClient hands back).</summary>
+    internal abstract class ExchangeClient : IInterpreter
+    {
+    }
+
+    internal interface IExchangeVendor
+    {
+        ExchangeClient GetClient(ExchangeSymbol symbol);
+        ExchangeSymbol GetExchangeSymbol(string symbol);
+    }
+
+    internal interface IMarginTradingVendor
+    {
+        bool SupportMarginTrading { get; }
+    }
+}
