@@ -29,4 +29,6 @@ public enum ComparingType
     /// <summary>A value that is not a number, sorted as text.</summary>
     NotNumber = String,
     Text = String,
+    /// <summary>A number shown as a percentage.</summary>
+    Percentage = Double,
 }

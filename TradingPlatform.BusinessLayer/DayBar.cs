@@ -26,7 +26,7 @@ public partial class DayBar : MessageQuote
     public DayBar()
     { }
 
-    public DayBar(string symbolId, DateTime time)
-        : base(symbolId, time)
+    public DayBar(string symbol, DateTime time)
+        : base(symbol, time)
     { }
 }

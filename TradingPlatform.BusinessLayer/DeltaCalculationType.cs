@@ -15,4 +15,6 @@ public enum DeltaCalculationType
     Absolute = 200,
     /// <summary>Delta from each trade on its own (036 sets it on its symbols).</summary>
     INDIVIDUAL = 300,
+    /// <summary>Delta as for a derivative: from each trade's aggressor side.</summary>
+    Derivative = 400,
 }

@@ -8,4 +8,10 @@ public enum FutureContractType
     Individual = Definite,
     /// <summary>A contract without expiry.</summary>
     Perpetual = 100,
+    /// <summary>Contracts on calendar-related expiries (index futures).</summary>
+    CalendarRelated = 200,
+    /// <summary>Contracts with regular expiry dates.</summary>
+    RegularDates,
+    /// <summary>Monthly contracts.</summary>
+    Monthly,
 }

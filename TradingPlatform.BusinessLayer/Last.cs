@@ -18,10 +18,10 @@ public partial class Last : MessageQuote
     public Last()
     { }
 
-    public Last(string symbolId, double price, double size, DateTime time)
-        : base(symbolId, time)
+    public Last(string symbol, double price, double volume, DateTime time)
+        : base(symbol, time)
     {
         this.Price = price;
-        this.Size = size;
+        this.Size = volume;
     }
 }

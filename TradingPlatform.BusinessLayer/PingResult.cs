@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 public partial class PingResult
 {
     public PingEnum State { get; set; }
-    public TimeSpan PingTime { get; set; }
+    public TimeSpan? PingTime { get; set; }
 
     public static PingResult Disconnected() => new() { State = PingEnum.Disconnected };
 }

@@ -18,8 +18,8 @@ public partial class Quote : MessageQuote
     public Quote()
     { }
 
-    public Quote(string symbolId, double bid, double bidSize, double ask, double askSize, DateTime time)
-        : base(symbolId, time)
+    public Quote(string symbol, double bid, double bidSize, double ask, double askSize, DateTime time)
+        : base(symbol, time)
     {
         this.Bid = bid;
         this.BidSize = bidSize;

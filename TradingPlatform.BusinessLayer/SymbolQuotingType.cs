@@ -16,4 +16,10 @@ public enum SymbolQuotingType
     PerUnit = 200,
     /// <summary>Bid and ask are both quoted.</summary>
     TwoSided = 300,
+    /// <summary>Prices move in the symbol's minimal increments (its tick list).</summary>
+    MinimalIncrement = 400,
+    /// <summary>Prices move in ticks, each tick worth the tick cost of the symbol's variable tick list.</summary>
+    TickCost,
+    /// <summary>Prices are full prices moving in the symbol's tick size.</summary>
+    FullPrice = 500,
 }

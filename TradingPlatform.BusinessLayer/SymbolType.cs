@@ -27,4 +27,6 @@ public enum SymbolType
     Stock = Equities,
     CryptoFuture = 100,
     SyntheticForex,
+    /// <summary>Crypto derivatives (perpetual contracts on a pair of currencies).</summary>
+    DerivativeCurrencies,
 }

@@ -14,4 +14,6 @@ public enum SymbolVolumeType
     Integer = 3,
     /// <summary>The traded quantity, in contracts.</summary>
     Contracts = Volume,
+    /// <summary>The traded quantity, in the base asset.</summary>
+    Base = Volume,
 }

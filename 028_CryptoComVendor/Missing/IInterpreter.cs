@@ -36,6 +36,8 @@ namespace CryptoComVendor.Protocol.V2
     internal class ExchangeSymbol
     {
         public string Id { get; set; }
+        public string Base { get; set; }
+        public string Quote { get; set; }
     }
 
     /// <summary>A market client that trades (the type GetClient hands back).</summary>

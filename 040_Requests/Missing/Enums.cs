@@ -15,3 +15,9 @@ namespace Requests
     /// <summary>The kind of answer a request gets, named form of 냯냟.</summary>
     internal enum FeedResponseType { SymbolSearch, Ticks, IntervalBars, PeriodBars, NewsHeadlines, NewsList, NewsStory, AdminData }
 }
+
+namespace IQFeedVendor
+{
+    /// <summary>The source of an IQFeedValueSet; only that field names it (no member is used anywhere).</summary>
+    internal enum 냯낦 { }
+}

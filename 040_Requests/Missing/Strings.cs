@@ -80,4 +80,14 @@ internal static class Strings
 
     internal static string WatchCommand() => "{WatchCommand}";
 
+    internal static string DailyBarsByRangeCommand() => "{DailyBarsByRangeCommand}";
+
+    internal static string WeeklyBarsCommand() => "{WeeklyBarsCommand}";
+
+    internal static string MonthlyBarsCommand() => "{MonthlyBarsCommand}";
+
+    internal static string NewsOnCommand() => "{NewsOnCommand}";
+
+    internal static string NewsOffCommand() => "{NewsOffCommand}";
+
 }

@@ -2,269 +2,270 @@ namespace a
 {
     /// <summary>
     /// Accessors of the part's hidden string table (host, process name, protocol version, product id, command texts).
-    /// The table is not in the repository and is not decoded: each accessor returns a marker made from its own name.
+    /// The table is not in the repository and is not decoded: each accessor returns a marker made from its own name (the
+    /// code points of its name, so the marker stays the same through the ASCII channels the part writes and reads).
     /// </summary>
     internal static class g
     {
-        internal static string 낒() => "{낒}";
+        internal static string 낒() => "{g:B092}";
 
-        internal static string 낒낒() => "{낒낒}";
+        internal static string 낒낒() => "{g:B092-B092}";
 
-        internal static string 낒낓() => "{낒낓}";
+        internal static string 낒낓() => "{g:B092-B093}";
 
-        internal static string 낒낔() => "{낒낔}";
+        internal static string 낒낔() => "{g:B092-B094}";
 
-        internal static string 낒낕() => "{낒낕}";
+        internal static string 낒낕() => "{g:B092-B095}";
 
-        internal static string 낒낖() => "{낒낖}";
+        internal static string 낒낖() => "{g:B092-B096}";
 
-        internal static string 낒낚() => "{낒낚}";
+        internal static string 낒낚() => "{g:B092-B09A}";
 
-        internal static string 낒낛() => "{낒낛}";
+        internal static string 낒낛() => "{g:B092-B09B}";
 
-        internal static string 낒낝() => "{낒낝}";
+        internal static string 낒낝() => "{g:B092-B09D}";
 
-        internal static string 낒날() => "{낒날}";
+        internal static string 낒날() => "{g:B092-B0A0}";
 
-        internal static string 낒낡() => "{낒낡}";
+        internal static string 낒낡() => "{g:B092-B0A1}";
 
-        internal static string 낒낢() => "{낒낢}";
+        internal static string 낒낢() => "{g:B092-B0A2}";
 
-        internal static string 낒낣() => "{낒낣}";
+        internal static string 낒낣() => "{g:B092-B0A3}";
 
-        internal static string 낒낤() => "{낒낤}";
+        internal static string 낒낤() => "{g:B092-B0A4}";
 
-        internal static string 낒낥() => "{낒낥}";
+        internal static string 낒낥() => "{g:B092-B0A5}";
 
-        internal static string 낒낦() => "{낒낦}";
+        internal static string 낒낦() => "{g:B092-B0A6}";
 
-        internal static string 낒남() => "{낒남}";
+        internal static string 낒남() => "{g:B092-B0A8}";
 
-        internal static string 낒납() => "{낒납}";
+        internal static string 낒납() => "{g:B092-B0A9}";
 
-        internal static string 낒낪() => "{낒낪}";
+        internal static string 낒낪() => "{g:B092-B0AA}";
 
-        internal static string 낒낫() => "{낒낫}";
+        internal static string 낒낫() => "{g:B092-B0AB}";
 
-        internal static string 낒났() => "{낒났}";
+        internal static string 낒났() => "{g:B092-B0AC}";
 
-        internal static string 낒낭() => "{낒낭}";
+        internal static string 낒낭() => "{g:B092-B0AD}";
 
-        internal static string 낒낯() => "{낒낯}";
+        internal static string 낒낯() => "{g:B092-B0AF}";
 
-        internal static string 낒낰() => "{낒낰}";
+        internal static string 낒낰() => "{g:B092-B0B0}";
 
-        internal static string 낒낱() => "{낒낱}";
+        internal static string 낒낱() => "{g:B092-B0B1}";
 
-        internal static string 낒낲() => "{낒낲}";
+        internal static string 낒낲() => "{g:B092-B0B2}";
 
-        internal static string 낒낳() => "{낒낳}";
+        internal static string 낒낳() => "{g:B092-B0B3}";
 
-        internal static string 낒내() => "{낒내}";
+        internal static string 낒내() => "{g:B092-B0B4}";
 
-        internal static string 낒낵() => "{낒낵}";
+        internal static string 낒낵() => "{g:B092-B0B5}";
 
-        internal static string 낒낶() => "{낒낶}";
+        internal static string 낒낶() => "{g:B092-B0B6}";
 
-        internal static string 낒낷() => "{낒낷}";
+        internal static string 낒낷() => "{g:B092-B0B7}";
 
-        internal static string 낒낸() => "{낒낸}";
+        internal static string 낒낸() => "{g:B092-B0B8}";
 
-        internal static string 낒낹() => "{낒낹}";
+        internal static string 낒낹() => "{g:B092-B0B9}";
 
-        internal static string 낒낺() => "{낒낺}";
+        internal static string 낒낺() => "{g:B092-B0BA}";
 
-        internal static string 낒낻() => "{낒낻}";
+        internal static string 낒낻() => "{g:B092-B0BB}";
 
-        internal static string 낒낼() => "{낒낼}";
+        internal static string 낒낼() => "{g:B092-B0BC}";
 
-        internal static string 낒낽() => "{낒낽}";
+        internal static string 낒낽() => "{g:B092-B0BD}";
 
-        internal static string 낒낾() => "{낒낾}";
+        internal static string 낒낾() => "{g:B092-B0BE}";
 
-        internal static string 낒낿() => "{낒낿}";
+        internal static string 낒낿() => "{g:B092-B0BF}";
 
-        internal static string 낒냁() => "{낒냁}";
+        internal static string 낒냁() => "{g:B092-B0C1}";
 
-        internal static string 낒냂() => "{낒냂}";
+        internal static string 낒냂() => "{g:B092-B0C2}";
 
-        internal static string 낒냃() => "{낒냃}";
+        internal static string 낒냃() => "{g:B092-B0C3}";
 
-        internal static string 낒냇() => "{낒냇}";
+        internal static string 낒냇() => "{g:B092-B0C7}";
 
-        internal static string 낒냈() => "{낒냈}";
+        internal static string 낒냈() => "{g:B092-B0C8}";
 
-        internal static string 낒냉() => "{낒냉}";
+        internal static string 낒냉() => "{g:B092-B0C9}";
 
-        internal static string 낒냊() => "{낒냊}";
+        internal static string 낒냊() => "{g:B092-B0CA}";
 
-        internal static string 낒냌() => "{낒냌}";
+        internal static string 낒냌() => "{g:B092-B0CC}";
 
-        internal static string 낒냍() => "{낒냍}";
+        internal static string 낒냍() => "{g:B092-B0CD}";
 
-        internal static string 낒냎() => "{낒냎}";
+        internal static string 낒냎() => "{g:B092-B0CE}";
 
-        internal static string 낒냐() => "{낒냐}";
+        internal static string 낒냐() => "{g:B092-B0D0}";
 
-        internal static string 낒냒() => "{낒냒}";
+        internal static string 낒냒() => "{g:B092-B0D2}";
 
-        internal static string 낒냓() => "{낒냓}";
+        internal static string 낒냓() => "{g:B092-B0D3}";
 
-        internal static string 낒냔() => "{낒냔}";
+        internal static string 낒냔() => "{g:B092-B0D4}";
 
-        internal static string 낒냗() => "{낒냗}";
+        internal static string 낒냗() => "{g:B092-B0D7}";
 
-        internal static string 낒냚() => "{낒냚}";
+        internal static string 낒냚() => "{g:B092-B0DA}";
 
-        internal static string 낒냛() => "{낒냛}";
+        internal static string 낒냛() => "{g:B092-B0DB}";
 
-        internal static string 낒냜() => "{낒냜}";
+        internal static string 낒냜() => "{g:B092-B0DC}";
 
-        internal static string 낒냝() => "{낒냝}";
+        internal static string 낒냝() => "{g:B092-B0DD}";
 
-        internal static string 낒냟() => "{낒냟}";
+        internal static string 낒냟() => "{g:B092-B0DF}";
 
-        internal static string 낒냠() => "{낒냠}";
+        internal static string 낒냠() => "{g:B092-B0E0}";
 
-        internal static string 낒냥() => "{낒냥}";
+        internal static string 낒냥() => "{g:B092-B0E5}";
 
-        internal static string 낒냦() => "{낒냦}";
+        internal static string 낒냦() => "{g:B092-B0E6}";
 
-        internal static string 낒냧() => "{낒냧}";
+        internal static string 낒냧() => "{g:B092-B0E7}";
 
-        internal static string 낒냨() => "{낒냨}";
+        internal static string 낒냨() => "{g:B092-B0E8}";
 
-        internal static string 낒냩() => "{낒냩}";
+        internal static string 낒냩() => "{g:B092-B0E9}";
 
-        internal static string 낒냪() => "{낒냪}";
+        internal static string 낒냪() => "{g:B092-B0EA}";
 
-        internal static string 낒냫() => "{낒냫}";
+        internal static string 낒냫() => "{g:B092-B0EB}";
 
-        internal static string 낒냬() => "{낒냬}";
+        internal static string 낒냬() => "{g:B092-B0EC}";
 
-        internal static string 낒냭() => "{낒냭}";
+        internal static string 낒냭() => "{g:B092-B0ED}";
 
-        internal static string 낒냯() => "{낒냯}";
+        internal static string 낒냯() => "{g:B092-B0EF}";
 
-        internal static string 낒냰() => "{낒냰}";
+        internal static string 낒냰() => "{g:B092-B0F0}";
 
-        internal static string 낒냱() => "{낒냱}";
+        internal static string 낒냱() => "{g:B092-B0F1}";
 
-        internal static string 낒냳() => "{낒냳}";
+        internal static string 낒냳() => "{g:B092-B0F3}";
 
-        internal static string 낒냵() => "{낒냵}";
+        internal static string 낒냵() => "{g:B092-B0F5}";
 
-        internal static string 낒냶() => "{낒냶}";
+        internal static string 낒냶() => "{g:B092-B0F6}";
 
-        internal static string 낒냷() => "{낒냷}";
+        internal static string 낒냷() => "{g:B092-B0F7}";
 
-        internal static string 낒냸() => "{낒냸}";
+        internal static string 낒냸() => "{g:B092-B0F8}";
 
-        internal static string 낒냹() => "{낒냹}";
+        internal static string 낒냹() => "{g:B092-B0F9}";
 
-        internal static string 낒냺() => "{낒냺}";
+        internal static string 낒냺() => "{g:B092-B0FA}";
 
-        internal static string 낒냻() => "{낒냻}";
+        internal static string 낒냻() => "{g:B092-B0FB}";
 
-        internal static string 낒냽() => "{낒냽}";
+        internal static string 낒냽() => "{g:B092-B0FD}";
 
-        internal static string 낒냾() => "{낒냾}";
+        internal static string 낒냾() => "{g:B092-B0FE}";
 
-        internal static string 낒냿() => "{낒냿}";
+        internal static string 낒냿() => "{g:B092-B0FF}";
 
-        internal static string 낒넀() => "{낒넀}";
+        internal static string 낒넀() => "{g:B092-B100}";
 
-        internal static string 낒넁() => "{낒넁}";
+        internal static string 낒넁() => "{g:B092-B101}";
 
-        internal static string 낒넃() => "{낒넃}";
+        internal static string 낒넃() => "{g:B092-B103}";
 
-        internal static string 낒넆() => "{낒넆}";
+        internal static string 낒넆() => "{g:B092-B106}";
 
-        internal static string 낒넇() => "{낒넇}";
+        internal static string 낒넇() => "{g:B092-B107}";
 
-        internal static string 낒너() => "{낒너}";
+        internal static string 낒너() => "{g:B092-B108}";
 
-        internal static string 낒넉() => "{낒넉}";
+        internal static string 낒넉() => "{g:B092-B109}";
 
-        internal static string 낒넊() => "{낒넊}";
+        internal static string 낒넊() => "{g:B092-B10A}";
 
-        internal static string 낒넋() => "{낒넋}";
+        internal static string 낒넋() => "{g:B092-B10B}";
 
-        internal static string 낒넌() => "{낒넌}";
+        internal static string 낒넌() => "{g:B092-B10C}";
 
-        internal static string 낒넏() => "{낒넏}";
+        internal static string 낒넏() => "{g:B092-B10F}";
 
-        internal static string 낒넑() => "{낒넑}";
+        internal static string 낒넑() => "{g:B092-B111}";
 
-        internal static string 낞() => "{낞}";
+        internal static string 낞() => "{g:B09E}";
 
-        internal static string 낣() => "{낣}";
+        internal static string 낣() => "{g:B0A3}";
 
-        internal static string 낭() => "{낭}";
+        internal static string 낭() => "{g:B0AD}";
 
-        internal static string 낭낗() => "{낭낗}";
+        internal static string 낭낗() => "{g:B0AD-B097}";
 
-        internal static string 낭낙() => "{낭낙}";
+        internal static string 낭낙() => "{g:B0AD-B099}";
 
-        internal static string 낭낣() => "{낭낣}";
+        internal static string 낭낣() => "{g:B0AD-B0A3}";
 
-        internal static string 낭낦() => "{낭낦}";
+        internal static string 낭낦() => "{g:B0AD-B0A6}";
 
-        internal static string 낭낰() => "{낭낰}";
+        internal static string 낭낰() => "{g:B0AD-B0B0}";
 
-        internal static string 낭낵() => "{낭낵}";
+        internal static string 낭낵() => "{g:B0AD-B0B5}";
 
-        internal static string 낭낸() => "{낭낸}";
+        internal static string 낭낸() => "{g:B0AD-B0B8}";
 
-        internal static string 낭낽() => "{낭낽}";
+        internal static string 낭낽() => "{g:B0AD-B0BD}";
 
-        internal static string 낭냇() => "{낭냇}";
+        internal static string 낭냇() => "{g:B0AD-B0C7}";
 
-        internal static string 낭냎() => "{낭냎}";
+        internal static string 낭냎() => "{g:B0AD-B0CE}";
 
-        internal static string 낭냖() => "{낭냖}";
+        internal static string 낭냖() => "{g:B0AD-B0D6}";
 
-        internal static string 낭냚() => "{낭냚}";
+        internal static string 낭냚() => "{g:B0AD-B0DA}";
 
-        internal static string 낭냟() => "{낭냟}";
+        internal static string 낭냟() => "{g:B0AD-B0DF}";
 
-        internal static string 낭냧() => "{낭냧}";
+        internal static string 낭냧() => "{g:B0AD-B0E7}";
 
-        internal static string 낭냪() => "{낭냪}";
+        internal static string 낭냪() => "{g:B0AD-B0EA}";
 
-        internal static string 낭냯() => "{낭냯}";
+        internal static string 낭냯() => "{g:B0AD-B0EF}";
 
-        internal static string 낭냵() => "{낭냵}";
+        internal static string 낭냵() => "{g:B0AD-B0F5}";
 
-        internal static string 낭넁() => "{낭넁}";
+        internal static string 낭넁() => "{g:B0AD-B101}";
 
-        internal static string 낭넏() => "{낭넏}";
+        internal static string 낭넏() => "{g:B0AD-B10F}";
 
-        internal static string 낭넑() => "{낭넑}";
+        internal static string 낭넑() => "{g:B0AD-B111}";
 
-        internal static string 낮() => "{낮}";
+        internal static string 낮() => "{g:B0AE}";
 
-        internal static string 낰() => "{낰}";
+        internal static string 낰() => "{g:B0B0}";
 
-        internal static string 낿() => "{낿}";
+        internal static string 낿() => "{g:B0BF}";
 
-        internal static string 냀() => "{냀}";
+        internal static string 냀() => "{g:B0C0}";
 
-        internal static string 냅() => "{냅}";
+        internal static string 냅() => "{g:B0C5}";
 
-        internal static string 냎() => "{냎}";
+        internal static string 냎() => "{g:B0CE}";
 
-        internal static string 냑() => "{냑}";
+        internal static string 냑() => "{g:B0D1}";
 
-        internal static string 냯() => "{냯}";
+        internal static string 냯() => "{g:B0EF}";
 
-        internal static string 냶() => "{냶}";
+        internal static string 냶() => "{g:B0F6}";
 
-        internal static string 냷() => "{냷}";
+        internal static string 냷() => "{g:B0F7}";
 
-        internal static string 넌() => "{넌}";
+        internal static string 넌() => "{g:B10C}";
 
-        internal static string 넍() => "{넍}";
+        internal static string 넍() => "{g:B10D}";
 
     }
 }

@@ -42,15 +42,14 @@ namespace BitfinexVendor
             // получение метаинформации
             {
                 // The response is nested; only its first element holds the [asset, label] pairs.
-                // Labels are written before the error check, which is safe because reLoad is
-                // expected to return an empty value on failure.
+                // Labels are written before the error check: a failed load (null) gives no labels.
                 var configLabels = reLoad(() => Api.PublicRestApiV2.GetConfigs<string[][][]>(
                         isMerged: false,
                         incomplete: false,
                         configType: "label",
                         cancellation: cancellation),
                     cancellation,
-                    out message)[0];
+                    out message)?[0] ?? [];
 
                 foreach (var label in configLabels)
                     Context.AssetLabels[label[0]] = label[1];
@@ -118,7 +117,7 @@ namespace BitfinexVendor
 
             Context.UpdateTickers(tickers);
 
-            return ConnectionResult.CreateSuccess(Localization.Cancelled);
+            return ConnectionResult.CreateSuccess();
         }
 
         /// <summary>
@@ -171,9 +170,8 @@ namespace BitfinexVendor
                 result.Add(symbol);
 
                 // This seeds the pair with 0, so the first quote or trade passes the time check
-                // unchanged. Add throws if the same pair is seen twice, for example when symbols
-                // are requested again without a Disconnect.
-                Context.LastTradeTimes.Add(details.Pair, 0);
+                // unchanged; a pair seen again (symbols requested again) keeps its time.
+                Context.LastTradeTimes.TryAdd(details.Pair, 0);
             }
 
             return result;
@@ -353,7 +351,7 @@ namespace BitfinexVendor
                 case HistoryAggregationTick:
                 {
                     var tradesTimeEnd = timeEnd;
-                    while (timeBegin < tradesTimeEnd)
+                    while (timeBegin <= tradesTimeEnd)
                     {
                         var trades = reLoad(() => Api.PublicRestApiV2.GetTrades(symbolId, timeBegin, tradesTimeEnd, cancellation),
                             cancellation, out _, true, true);
@@ -367,7 +365,7 @@ namespace BitfinexVendor
                         // The next page ends 1 ms before the oldest trade of this page, so that
                         // trade is not fetched again. This assumes each page comes back newest
                         // first, so Last() is the oldest trade. The loop stops on an empty page,
-                        // and also once the window closes at timeBegin.
+                        // and also once the window ends before timeBegin (both ends are included).
                         tradesTimeEnd = trades.Last().Timestamp - 1;
                     }
 
@@ -397,7 +395,7 @@ namespace BitfinexVendor
                     // one candle.
                     var rangeFactor = tHistoryAggregationTime.Period.Ticks / TimeSpan.TicksPerMillisecond;
                     var candlesTimeEnd = timeEnd;
-                    while (timeBegin < candlesTimeEnd)
+                    while (timeBegin <= candlesTimeEnd)
                     {
                         var candles = reLoad(() => Api.PublicRestApiV2.GetCandles(symbolId, timeFrame, timeBegin, candlesTimeEnd,
                             cancellation), cancellation, out _, true, true);
@@ -409,7 +407,8 @@ namespace BitfinexVendor
                         downloadResults.Push(historyItems);
 
                         // The window shrinks by one whole period (rangeFactor) instead of 1 ms, so
-                        // the oldest candle of this page is skipped on the next request. Example:
+                        // the oldest candle of this page is not fetched again; a candle starting at
+                        // timeBegin is still fetched (both ends are included). Example:
                         // for a 5-minute period, rangeFactor is 300000, so the next end is the
                         // oldest candle's time minus 300000 ms.
                         candlesTimeEnd = candles.Last().Timestamp - rangeFactor;
@@ -475,11 +474,15 @@ namespace BitfinexVendor
                     return;
 
                 var historyItem = historyItems[lastPopulatedTime--];
-                // If this status is newer than the item's start, the item is used up without a
-                // value and the same status moves on. As a result, some history items can keep no
-                // open interest.
-                if (statusItem.Timestamp < historyItem.TimeLeft)
-                    continue;
+                // An item that starts after this status is used up without a value, and the same
+                // status moves on to the next older item. As a result, some history items can keep
+                // no open interest.
+                while (statusItem.Timestamp < historyItem.TimeLeft)
+                {
+                    if (lastPopulatedTime < 0)
+                        return;
+                    historyItem = historyItems[lastPopulatedTime--];
+                }
                 
                 populateOpenInterest(historyItem, statusItem.OpenInterest.Value);
                 lastPopulatedItem = historyItem;
@@ -781,7 +784,7 @@ namespace BitfinexVendor
         {
             return new DayBar(
                 symbol: trade.Pair,
-                time: DateTimeOffset.FromUnixTimeSeconds((int)trade.Timestamp).UtcDateTime)
+                time: DateTimeOffset.FromUnixTimeMilliseconds(trade.Timestamp).UtcDateTime)
             {
                 Last = (double)trade.Price,
                 LastSize = (double)Math.Abs(trade.Amount),
@@ -892,9 +895,8 @@ namespace BitfinexVendor
         /// </summary>
         private Last createLast(BitfinexTrade trade)
         {
-            // The timestamp is cast to int and read as seconds. History items, by contrast, read
-            // trade timestamps as milliseconds.
-            var time = DateTimeOffset.FromUnixTimeSeconds((int)trade.Timestamp).UtcDateTime;
+            // The timestamp is in milliseconds, as for history items.
+            var time = DateTimeOffset.FromUnixTimeMilliseconds(trade.Timestamp).UtcDateTime;
 
             // workaround для того чтоб разные котировки не существовали в одно и то же время
             if (Context.LastTradeTimes.TryGetValue(trade.Pair, out var timeStamp) && time.Ticks <= timeStamp)

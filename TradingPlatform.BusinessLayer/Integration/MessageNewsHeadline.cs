@@ -4,6 +4,8 @@ namespace TradingPlatform.BusinessLayer.Integration;
 public class MessageNewsHeadline : Message
 {
     public string Id { get; set; }
+    /// <summary>The news subscription the headline is pushed for (empty for a requested list).</summary>
+    public string SubscribeId { get; set; }
     public string Title { get; set; }
     public string Category { get; set; }
     public DateTime CreationDate { get; set; }

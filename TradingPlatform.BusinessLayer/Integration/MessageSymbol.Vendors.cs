@@ -10,9 +10,6 @@ public partial class MessageSymbol
     /// <summary>How a trade's side is found for the delta (aggressor flag or tick direction).</summary>
     public DeltaCalculationType DeltaCalculationType { get; set; }
 
-    /// <summary>Whether the future is a continuous contract or a definite one.</summary>
-    public FutureContractType FutureContractType { get; set; }
-
     // Whether the platform may compute these from the quotes itself (true) or takes them only from the vendor (false).
     public bool AllowCalculateRealtimeChange { get; set; } = true;
     public bool AllowCalculateRealtimeTicks { get; set; } = true;

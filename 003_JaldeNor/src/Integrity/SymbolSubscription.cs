@@ -58,7 +58,7 @@ namespace Integrity
         public int CompareTo(SymbolSubscription other)
         {
             int ownRank = 1;
-            if (this.Symbol != null && JaldeNor.JaldeNor.낿(this.Symbol, null) == SymbolType.Options)
+            if (this.Symbol != null && JaldeNor.JaldeNor.GetSymbolType(this.Symbol, null) == SymbolType.Options)
             {
                 ownRank = 10;
             }
@@ -66,7 +66,7 @@ namespace Integrity
             // A null other, or one with a null Symbol, ranks as non-option, so it sorts before any
             // option.
             int otherRank = 1;
-            if (other != null && other.Symbol != null && JaldeNor.JaldeNor.낿(other.Symbol, null) == SymbolType.Options)
+            if (other != null && other.Symbol != null && JaldeNor.JaldeNor.GetSymbolType(other.Symbol, null) == SymbolType.Options)
             {
                 otherRank = 10;
             }

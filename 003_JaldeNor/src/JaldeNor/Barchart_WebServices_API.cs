@@ -29,13 +29,17 @@ namespace JaldeNor
 
         #region Services
 
-        private const string ServiceLogin = "http://www.ddfplus.com/getusersettings.php?username={0}&password={1}";
-        private const string ServiceInstruments = "http://extras.ddfplus.com/instruments/?lookup={0}";
-        private const string ServiceInstrumentsExchange = "http://extras.ddfplus.com/instruments/?exchange={0}";
+        // The login and instrument/option services' hosts (settable, so a run can point the client at another server).
+        internal static string LoginServer = "http://www.ddfplus.com";
+        internal static string ExtrasServer = "http://extras.ddfplus.com";
+
+        private static string ServiceLogin => LoginServer + "/getusersettings.php?username={0}&password={1}";
+        private static string ServiceInstruments => ExtrasServer + "/instruments/?lookup={0}";
+        private static string ServiceInstrumentsExchange => ExtrasServer + "/instruments/?exchange={0}";
         private const string ServiceHistoryLadder = "{0}/queryeod.ashx?username={1}&password={2}&symbol={3}&start={4}&end={5}&data=daily&order=asc";
         private const string ServiceHistoryBars = "{0}/queryminutes.ashx?username={1}&password={2}&symbol={3}&start={4}&end={5}&interval={6}&order=asc";
         private const string ServiceHistoryTicks = "{0}/queryticks.ashx?username={1}&password={2}&symbol={3}&start={4}&end={5}";
-        private const string ServiceOptionChains = "http://extras.ddfplus.com/json/options/?root={0}";
+        private static string ServiceOptionChains => ExtrasServer + "/json/options/?root={0}";
 
         #endregion
 
@@ -82,7 +86,7 @@ namespace JaldeNor
 
             if (imstrumentsXml == null)
             {
-                imstrumentsXml = GetXmlFromUrl(string.Format(ServiceInstruments, request));
+                imstrumentsXml = GetXmlFromUrl(string.Format(ServiceInstrumentsExchange, request));
                 try
                 {
                     if (!Directory.Exists(Path.GetDirectoryName(serverStatusPath)))

@@ -834,8 +834,8 @@ namespace JaldeNor
                     return;
                 }
                 ddfplus.BookQuote bookQuote = e.BookQuote;
-                DOMQuote domquote = new DOMQuote(barchartWebServicesInstrument.GUID, bookQuote.Timestamp);
                 DateTime dateTime = Core.Instance.TimeUtils.ConvertFromTimeZoneToUTC(bookQuote.Timestamp, barchartWebServicesInstrument.TimeZone);
+                DOMQuote domquote = new DOMQuote(barchartWebServicesInstrument.GUID, dateTime);
                 domquote.Asks = new List<Level2Quote>();
                 for (int i = 0; i < bookQuote.AskPrices.Length; i++)
                 {

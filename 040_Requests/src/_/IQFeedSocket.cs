@@ -35,8 +35,8 @@ namespace 냯
 
         public IQFeedSocket(냯넁 TCPSocketType)
         {
-            var ipAddress = IPAddress.Parse(a.g.낒냶());
-            int port = GetPort(TCPSocketType);
+            var ipAddress = IPAddress.Parse(IQFeedEndpoints.Host ?? a.g.낒냶());
+            int port = IQFeedEndpoints.Resolve(GetPort(TCPSocketType));
             var endPoint = new IPEndPoint(ipAddress, port);
             this.endPoint = endPoint;
         }

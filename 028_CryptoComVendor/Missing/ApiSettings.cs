@@ -1,0 +1,17 @@
+namespace CryptoComVendor.Protocol.V2
+{
+    /// <summary>
+    /// Where a market's clients send requests (written from CryptoComVendor.Connect's calls). The production
+    /// addresses are not in the repository; the settings are set by the host (tests point them at 127.0.0.1).
+    /// </summary>
+    internal class ClientSettings
+    {
+        public string RestUrl { get; set; }
+    }
+
+    internal static class ApiSettings
+    {
+        public static ClientSettings ProductionSpotClientSettings { get; set; } = new ClientSettings();
+        public static ClientSettings ProductionDerivativeClientSettings { get; set; } = new ClientSettings();
+    }
+}

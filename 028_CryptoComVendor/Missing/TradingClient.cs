@@ -1,0 +1,55 @@
+using Newtonsoft.Json.Linq;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace CryptoComVendor.Protocol.V2
+{
+    /// <summary>
+    /// One market's trading client (written from Connect's and TradingCompositeVendor's calls): market data plus
+    /// signed order placement and cancellation.
+    /// </summary>
+    internal class TradingClient : MarketDataClient
+    {
+        private readonly PrivateApi privateApi;
+
+        public TradingClient(PrivateApi api, SymbolType symbolType) : base(api, symbolType) => privateApi = api;
+
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters p)
+        {
+            var r = privateApi.Post("private/create-order", new JObject
+            {
+                ["instrument_name"] = p.SymbolId,
+                ["side"] = p.Side == Side.Buy ? "BUY" : "SELL",
+                ["type"] = p.OrderTypeId,
+                ["price"] = p.Price,
+                ["quantity"] = p.Quantity,
+            }, p.CancellationToken);
+            return Result(p.RequestId, r, (string)r["result"]?["order_id"]);
+        }
+
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters p)
+        {
+            var r = privateApi.Post("private/cancel-order", new JObject
+            {
+                ["instrument_name"] = p.Order.Symbol.Id,
+                ["order_id"] = p.Order.Id,
+            }, p.CancellationToken);
+            return Result(p.RequestId, r, p.Order.Id);
+        }
+
+        private static TradingOperationResult Result(long requestId, JObject r, string orderId) =>
+            (int?)r["code"] == 0
+                ? TradingOperationResult.CreateSuccess(requestId, orderId)
+                : TradingOperationResult.CreateError(requestId, (string)r["message"] ?? r.ToString());
+    }
+
+    internal class SpotTradingClient : TradingClient
+    {
+        public SpotTradingClient(SpotPrivateApi api, bool isLive) : base(api, SymbolType.Crypto) { }
+    }
+
+    internal class DerivativeTradingClient : TradingClient
+    {
+        public DerivativeTradingClient(DerivativePrivateApi api) : base(api, SymbolType.Futures) { }
+    }
+}
