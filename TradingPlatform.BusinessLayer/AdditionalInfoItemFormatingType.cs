@@ -13,4 +13,8 @@ public enum AdditionalInfoItemFormatingType
     /// <summary>An amount in the account's currency.</summary>
     DefaultCurrency = Money,
     NumberWithSeparator = Double,
+    AssetAmount = 10,
+    /// <summary>The value as it is (035's ProjectX name).</summary>
+    NotFormated = None,
+    AssetBalance = AssetAmount,
 }

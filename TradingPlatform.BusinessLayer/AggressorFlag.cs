@@ -13,4 +13,5 @@ public enum AggressorFlag
     SellAgressorFlag = Sell,
     BuyAggressor = Buy,
     SellAggressor = Sell,
+    NoFlag = NotSet,
 }

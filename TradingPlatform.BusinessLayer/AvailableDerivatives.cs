@@ -13,4 +13,7 @@ public enum AvailableDerivatives
     No = NotPresent,
     /// <summary>Both kinds of derivatives may be listed for the symbol.</summary>
     Both = 3,
+    /// <summary>The vendor lists the derivatives itself (044).</summary>
+    Custom = 4,
+    Strikes = Present,
 }

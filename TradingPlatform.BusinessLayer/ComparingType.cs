@@ -31,4 +31,7 @@ public enum ComparingType
     Text = String,
     /// <summary>A number shown as a percentage.</summary>
     Percentage = Double,
+    /// <summary>A point in time shown as a date (044).</summary>
+    UnixTime = 102,
+    Int64 = Long,
 }

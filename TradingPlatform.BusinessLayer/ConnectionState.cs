@@ -18,7 +18,14 @@ public enum ConnectionState
     Success = Connected,
     Cancelled = 8,
     Error,
+    ConnectionError = Error,
     ConnectionOpen = Connected,
     // a default connection that opens in the connection wizard (028)
     Wizard = 10,
+    /// <summary>A listed connection, ready to be connected (044's initial state).</summary>
+    Enabled = Disconnected,
+    /// <summary>Not connected (035's Quandl initial state, 046's state after a disconnect).</summary>
+    Offline = Disconnected,
+    /// <summary>A listed connection to the production (real) servers, ready to be connected (035's Oanda initial state).</summary>
+    Prod = Disconnected,
 }

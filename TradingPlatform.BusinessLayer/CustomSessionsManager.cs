@@ -3,7 +3,7 @@ using System.Collections;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The sessions templates kept by the program, found by id.</summary>
-public sealed class CustomSessionsManager : IEnumerable<ISessionsContainer>
+public sealed partial class CustomSessionsManager : IEnumerable<ISessionsContainer>
 {
     private readonly List<ISessionsContainer> containers = new();
 

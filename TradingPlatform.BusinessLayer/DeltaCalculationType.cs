@@ -17,4 +17,12 @@ public enum DeltaCalculationType
     INDIVIDUAL = 300,
     /// <summary>Delta as for a derivative: from each trade's aggressor side.</summary>
     Derivative = 400,
+    /// <summary>The plain delta: by the trade's aggressor flag.</summary>
+    Simple = AggressorFlag,
+    NoDeltaCalculation = NoDelta,
+    /// <summary>Delta by the direction of each price change, unit by unit, where trades carry no aggressor side (035's Oanda name).</summary>
+    Unit = TickDirection,
+    /// <summary>Delta by the quote's tick direction: up-ticks buy, down-ticks sell (031's power trades).</summary>
+    Quote = TickDirection,
+    BlackScholes = 500,
 }

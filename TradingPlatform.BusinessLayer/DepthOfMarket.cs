@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A symbol's order book: the levels of its last depth-of-market quote.</summary>
-public class DepthOfMarket
+public partial class DepthOfMarket
 {
     private readonly object locker = new();
     private readonly string symbolId;

@@ -7,4 +7,6 @@ public enum EntityLifecycle
     Updated,
     Removed,
     Remove = Removed,
+    Created = Added,
+    Deleted = Removed,
 }

@@ -14,4 +14,18 @@ public enum FutureContractType
     RegularDates,
     /// <summary>Monthly contracts.</summary>
     Monthly,
+    /// <summary>A calendar contract (the same as CalendarRelated, under the name 051 uses).</summary>
+    Calendar = CalendarRelated,
+    /// <summary>A calendar spread.</summary>
+    CSpread = 300,
+    /// <summary>A cash-settled contract (035's ProjectX).</summary>
+    Cash = 400,
+    /// <summary>A contract quoted and settled in the quoting currency.</summary>
+    Linear = 400,
+    /// <summary>A strategy of several legs (any spread), as against an outright.</summary>
+    Spread = 500,
+    /// <summary>A single contract (no strategy).</summary>
+    Outright = Definite,
+    FuturesContract = 600,
+    NotDefined = 601,
 }

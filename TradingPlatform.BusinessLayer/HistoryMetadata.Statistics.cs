@@ -11,4 +11,7 @@ public partial class HistoryMetadata
 
     /// <summary>How much daily (and longer) history one request of the vendor covers.</summary>
     public TimeSpan DownloadingStep_Day { get; set; }
+
+    /// <summary>How much second history one request of the vendor covers (035's ProjectX).</summary>
+    public TimeSpan DownloadingStep_Second { get; set; }
 }

@@ -14,6 +14,10 @@ public enum HistoryType
     MidPoint = Midpoint,
     /// <summary>Tick items as the source stores them (bid/ask ticks), not a price stream of bars.</summary>
     Tick = 6,
+    /// <summary>The index (underlying) price stream of a derivative, served as quotes.</summary>
+    IndexPrice = 7,
     /// <summary>Bars the source builds itself (e.g. crypto bars), not built from trades here.</summary>
     Bar = 100,
+    /// <summary>Bars and ticks of trades both (a symbol whose history is both).</summary>
+    Both = 101,
 }

@@ -12,6 +12,9 @@ public interface ISessionsContainer
     /// <summary>Whether the time (UTC) lies in one of the active sessions.</summary>
     bool ContainsDate(DateTime utc);
 
+    /// <summary>Whether the time (DateTime ticks, UTC) lies in one of the active sessions.</summary>
+    bool ContainsDate(long ticks) => this.ContainsDate(new DateTime(ticks, DateTimeKind.Utc));
+
     /// <summary>The range (UTC) of the active session that holds the time, or an empty range.</summary>
     Interval<DateTime> GetSessionInterval(DateTime utc);
 

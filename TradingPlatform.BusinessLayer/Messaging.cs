@@ -22,7 +22,7 @@ public static class KnownMessengers
 }
 
 /// <summary>The messengers registered with the platform, by name.</summary>
-public sealed class MessengersManager
+public sealed partial class MessengersManager
 {
     private readonly Dictionary<string, IMessenger> messengers = new();
 

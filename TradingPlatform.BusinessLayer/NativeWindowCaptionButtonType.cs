@@ -9,4 +9,8 @@ public enum NativeWindowCaptionButtonType
     Minimize,
     Action,
     Fullscreen,
+    // The same buttons under the names 032's window caption uses.
+    FullScreen = Fullscreen,
+    Actions = Action,
+    Hide = Minimize,
 }

@@ -9,6 +9,7 @@ public enum NettingType
     OmniMulti,
     Position = OnePosition,
     OneWay = OnePosition,
+    OneWayMode = OnePosition,
     Hedge = MultiPosition,
     /// <summary>The positions are not netted by a rule of the exchange (the user chooses).</summary>
     Manual = 100,
@@ -16,8 +17,14 @@ public enum NettingType
     Gross = MultiPosition,
     /// <summary>One net position per symbol (the vendors' name).</summary>
     Netting = OnePosition,
+    /// <summary>One net position per symbol (035's Oanda and miriNex name).</summary>
+    Net = OnePosition,
     /// <summary>Positions kept per order, closed in the order they were opened (first in, first out).</summary>
     FIFO = 101,
     /// <summary>Hedging and netting by the account's own rule per order.</summary>
     Hybrid = 102,
+    Multiple = MultiPosition,
+    OTC = 103,
+    HedgingSymmetric = 110,
+    Undefined = Default,
 }

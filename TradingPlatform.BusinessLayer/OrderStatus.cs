@@ -14,4 +14,5 @@ public enum OrderStatus
     None = Unspecified,
     Open = Opened,
     Unknown = Unspecified,
+    PartlyFilled = PartiallyFilled,
 }

@@ -6,5 +6,5 @@ public abstract partial class OrderType
     public OrderTypeUsage Usage { get; protected set; } = OrderTypeUsage.All;
 
     /// <summary>How the stop-loss and take-profit prices of its orders are given (absolute prices or offsets).</summary>
-    public PriceMeasurement SLTPPriceMeasurement { get; protected set; } = PriceMeasurement.Absolute;
+    public PriceMeasurement SLTPPriceMeasurement { get; set; } = PriceMeasurement.Absolute;
 }

@@ -10,4 +10,6 @@ public enum OrderTypeUsage
     /// <summary>Used only to close a position (e.g. a stop loss or take profit).</summary>
     CloseOrder = 100,
     TPnSL = Position,
+    Trading = Order,
+    CreateOrder = Order,
 }

@@ -2,8 +2,13 @@ namespace TradingPlatform.BusinessLayer;
 
 public partial struct Period : IComparable<Period>
 {
+    public static Period SECOND5 => new(BasePeriod.Second, 5);
+    public static Period SECOND10 => new(BasePeriod.Second, 10);
+    public static Period SECOND15 => new(BasePeriod.Second, 15);
+    public static Period SECOND30 => new(BasePeriod.Second, 30);
     public static Period MIN2 => new(BasePeriod.Minute, 2);
     public static Period MIN3 => new(BasePeriod.Minute, 3);
+    public static Period MIN4 => new(BasePeriod.Minute, 4);
     public static Period MIN10 => new(BasePeriod.Minute, 10);
     public static Period HOUR2 => new(BasePeriod.Hour, 2);
     public static Period HOUR3 => new(BasePeriod.Hour, 3);

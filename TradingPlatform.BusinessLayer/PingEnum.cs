@@ -13,5 +13,7 @@ public enum PingEnum
     UnableToMeasurePing,
     NoReply,
     Ok = Connected,
+    Error = ConnectionFailed,
     Fail = ConnectionFailed,
+    Failed = ConnectionFailed,
 }

@@ -27,4 +27,6 @@ public enum PriceType
     TickDirection,
     BidTickDirection,
     AskTickDirection,
+    /// <summary>The item's weight where it carries no volume (e.g. index or mark items).</summary>
+    Weight,
 }

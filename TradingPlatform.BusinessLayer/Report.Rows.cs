@@ -8,4 +8,7 @@ public partial class Report
     public List<ReportRow> Rows { get; } = new();
 
     public void AddColumn(string header, ComparingType comparingType = ComparingType.String) => this.Columns.Add(new ReportColumn(header, comparingType));
+
+    /// <summary>A column whose cells are coloured as the mode says (e.g. positive green, negative red).</summary>
+    public void AddColumn(string header, ComparingType comparingType, ColouringModes colouringMode) => this.Columns.Add(new ReportColumn(header, comparingType) { ColouringMode = colouringMode });
 }

@@ -11,7 +11,10 @@ public class ReportCell
 
     public object Value { get; }
 
+    /// <summary>The text shown for the value, where the vendor gives one (null: shown through the formatting).</summary>
+    public string GivenText { get; init; }
+
     public FormattingDescription FormattingDescription { get; }
 
-    public string Text => this.FormattingDescription?.Format(this.Value) ?? Convert.ToString(this.Value, System.Globalization.CultureInfo.InvariantCulture);
+    public string Text => this.GivenText ?? this.FormattingDescription?.Format(this.Value) ?? Convert.ToString(this.Value, System.Globalization.CultureInfo.InvariantCulture);
 }

@@ -12,4 +12,6 @@ public class ReportColumn
     public string Header { get; }
 
     public ComparingType ComparingType { get; }
+
+    public ColouringModes ColouringMode { get; init; }
 }

@@ -6,4 +6,7 @@ public class ReportRow
     public List<ReportCell> Cells { get; } = new();
 
     public void AddCell(object value, FormattingDescription formattingDescription = null) => this.Cells.Add(new ReportCell(value, formattingDescription));
+
+    /// <summary>A cell shown as the given text, sorted and compared by its value.</summary>
+    public void AddCell(string text, object value, FormattingDescription formattingDescription) => this.Cells.Add(new ReportCell(value, formattingDescription) { GivenText = text });
 }

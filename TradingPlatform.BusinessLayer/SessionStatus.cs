@@ -2,6 +2,8 @@ namespace TradingPlatform.BusinessLayer;
 
 public enum SessionStatus
 {
+    /// <summary>No transition: the time lies in the session of the time before it (or no sessions are set).</summary>
+    None,
     PreSessionStart,
     RegularSessionStart,
     RegularSessionEnd,

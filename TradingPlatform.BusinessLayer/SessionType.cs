@@ -11,4 +11,6 @@ public enum SessionType
     Clearing,
     /// <summary>The whole trading session (the vendors' name of Main).</summary>
     FullSession = Main,
+    Day = Main,
+    Regular = Main,
 }

@@ -15,6 +15,9 @@ public partial class SlTpHolder
     public static SlTpHolder CreateSL(double price, PriceMeasurement priceMeasurement, bool isTrailing = false, double quantity = double.NaN)
         => new() { Type = CloseOrderType.StopLoss, Price = price, PriceMeasurement = priceMeasurement, IsTrailing = isTrailing, Quantity = quantity };
 
+    /// <summary>A take-profit at a price.</summary>
+    public static SlTpHolder CreateTP(double price) => CreateTP(price, PriceMeasurement.Absolute);
+
     public static SlTpHolder CreateTP(double price, PriceMeasurement priceMeasurement, double quantity = double.NaN)
         => new() { Type = CloseOrderType.TakeProfit, Price = price, PriceMeasurement = priceMeasurement, Quantity = quantity };
 

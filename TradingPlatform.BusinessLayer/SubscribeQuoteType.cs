@@ -14,4 +14,9 @@ public enum SubscribeQuoteType
     Trade = Last,
     LastTrade = Last,
     Level2Quote = Level2,
+    OneLevel = Quote,
+    AllLevels = Level2,
+    MarketDepth = Level2,
+    Terminal = Quote,
+    DOM = Level2,
 }

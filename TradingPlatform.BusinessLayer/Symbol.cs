@@ -86,10 +86,13 @@ public partial class Symbol
         this.MaxLot = message.MaxLot;
         this.LotStep = message.LotStep;
         this.HistoryType = message.HistoryType;
+        this.UpdateOptionDetails(message);
         this.TickSize = message.TickSize;
         this.VariableTickList = message.VariableTickList;
         this.HistoryMetadata = message.HistoryMetadata;
         this.DeltaCalculationType = message.DeltaCalculationType;
+        this.AllowCalculateRealtimeTrades = message.AllowCalculateRealtimeTrades;
+        this.AllowCalculateRealtimeTicks = message.AllowCalculateRealtimeTicks;
         if (message.ProductAssetId != null)
             this.Product = this.Connection?.BusinessObjects.GetOrCreateAsset(message.ProductAssetId) ?? new Asset(message.ProductAssetId);
         if (message.QuotingCurrencyAssetID != null)

@@ -1,9 +1,9 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A named list of symbols the user keeps (a watchlist).</summary>
-public class SymbolList
+public partial class SymbolList
 {
-    public string Id { get; }
+    public string Id { get; private set; }
     public string Name { get; set; }
     public List<Symbol> Symbols { get; } = new();
 

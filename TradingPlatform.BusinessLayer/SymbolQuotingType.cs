@@ -22,4 +22,13 @@ public enum SymbolQuotingType
     TickCost,
     /// <summary>Prices are full prices moving in the symbol's tick size.</summary>
     FullPrice = 500,
+    MinUnits = 600,
+    /// <summary>Quoted as a plain price (044).</summary>
+    Price = 700,
+    Normal,
+    /// <summary>Quantities in lots of the symbol's lot size (035's Oanda name).</summary>
+    Simple = LotSize,
+    /// <summary>Quantities in contracts, each worth the tick cost per tick (035's ProjectX futures).</summary>
+    PerContract = TickCost,
+    FuturesStyle = 800,
 }

@@ -29,4 +29,8 @@ public enum SymbolType
     SyntheticForex,
     /// <summary>Crypto derivatives (perpetual contracts on a pair of currencies).</summary>
     DerivativeCurrencies,
+    /// <summary>Economic figures (published actual values).</summary>
+    Economic,
+    Cryptocurrency = Crypto,
+    Cfd = CFD,
 }

@@ -16,4 +16,8 @@ public enum SymbolVolumeType
     Contracts = Volume,
     /// <summary>The traded quantity, in the base asset.</summary>
     Base = Volume,
+    Quantity = Volume,
+    Simple = Volume,
+    /// <summary>Volumes in whole units (035's Oanda name).</summary>
+    Shares = Integer,
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The user's symbol maps, and the chains of symbols they make.</summary>
-public sealed class SymbolsMappingManager
+public sealed partial class SymbolsMappingManager
 {
     private readonly List<SymbolMap> maps = new();
 

@@ -12,4 +12,10 @@ public enum TickDirection
     MinusTick = Down,
     NoChanged = None,
     Unknown = None,
+    UpTick = Up,
+    DownTick = Down,
+    Nochange = None,
+    Uptick = Up,
+    Downtick = Down,
+    Steady = None,
 }

@@ -22,4 +22,14 @@ public enum TimeInForce
     /// <summary>Executed at the session's closing auction.</summary>
     At_Close = 101,
     GoodTillDay = GTD,
+    GoodForDay = Day,
+    GoodTillCancelled = GTC,
+    /// <summary>For the day, the pre- and post-market sessions included.</summary>
+    ExtendedGoodForDay = 102,
+    /// <summary>Until cancelled, the pre- and post-market sessions included.</summary>
+    ExtendedGoodTillCancelled = 103,
+    ATO = At_Open,
+    ATC = At_Close,
+    GTT = GTD,
+    UnknownTimeInForce = Default,
 }

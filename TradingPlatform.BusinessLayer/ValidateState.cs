@@ -8,4 +8,5 @@ public enum ValidateState
     Error,
     Fail = Error,
     Valid = Success,
+    NotValid = Error,
 }

@@ -11,4 +11,5 @@ public enum VisibilityMode
     ALL,
     Invisible = Hidden,
     VisibleInOnlyEditMode = ALL + 1,
+    Advanced,
 }

@@ -158,22 +158,22 @@ public sealed partial class ElraZo : Vendor
         }
 
         OrderResponseRootObject placedOrder = null;
-        // Option orders also pass the underlier id, so the call to 냊낮.PlaceOrder differs from the
-        // equity call by that one argument.
+        // Option orders send the underlier as symbol and the option as option_symbol; both calls tag
+        // the order with the comment.
         if (parameters.Symbol.SymbolType == SymbolType.Options)
         {
             placedOrder = 냊낮.PlaceOrder(
                 parameters.Account.Id,
                 brokerSymbol,
                 parameters.Symbol.UnderlierId,
-                parameters.SymbolId,
+                parameters.Comment,
                 orderSide,
                 (int) parameters.Quantity,
                 ToBrokerageOrderType(parameters.OrderTypeId),
                 ToBrokerageDuration(parameters.TimeInForce),
                 parameters.Symbol.RoundPriceToTickSize(parameters.Price),
                 parameters.TriggerPrice,
-                parameters.Comment,
+                parameters.SymbolId,
                 false,
                 parameters.CancellationToken
             );
@@ -184,13 +184,14 @@ public sealed partial class ElraZo : Vendor
                 parameters.Account.Id,
                 brokerSymbol,
                 parameters.SymbolId,
+                parameters.Comment,
                 orderSide,
                 (int) parameters.Quantity,
                 ToBrokerageOrderType(parameters.OrderTypeId),
                 ToBrokerageDuration(parameters.TimeInForce),
                 parameters.Symbol.RoundPriceToTickSize(parameters.Price),
                 parameters.TriggerPrice,
-                parameters.Comment,
+                null,
                 false,
                 parameters.CancellationToken
             );
@@ -480,8 +481,8 @@ public sealed partial class ElraZo : Vendor
                     var ordersRootObject = 냊낮.GetHistory(connectedAccount, Constants.Trade,
                         parameters.From,
                         parameters.To,
-                        currentPage,
                         100,
+                        currentPage,
                         parameters.CancellationToken);
 
                     if (ordersRootObject?.History?.Event is null)

@@ -348,13 +348,13 @@ public sealed partial class ElraZo : Vendor
 
     private static string GetPeriod(Period period) => period switch
     {
-        Period.TICK1 => a.r.냢(),
-        Period.MIN1 => a.r.냙(),
-        Period.MIN5 => a.r.넅(),
-        Period.MIN15 => a.r.냑(),
-        Period.DAY1 => a.r.나(),
-        Period.WEEK1 => a.r.넍(),
-        Period.MONTH1 => a.r.냅(),
+        _ when period == Period.TICK1 => a.r.냢(),
+        _ when period == Period.MIN1 => a.r.냙(),
+        _ when period == Period.MIN5 => a.r.넅(),
+        _ when period == Period.MIN15 => a.r.냑(),
+        _ when period == Period.DAY1 => a.r.나(),
+        _ when period == Period.WEEK1 => a.r.넍(),
+        _ when period == Period.MONTH1 => a.r.냅(),
         _ => throw new Exception(a.r.낞())
     };
 
@@ -368,18 +368,18 @@ public sealed partial class ElraZo : Vendor
     {
         _ when mode == a.r.낷() => period switch
         {
-            Period.TICK1 => throw new Exception(a.r.낞()),
-            Period.MIN1 => TimeSpan.FromDays(10),
-            Period.MIN5 => TimeSpan.FromDays(18),
-            Period.MIN15 => TimeSpan.FromDays(18),
+            _ when period == Period.TICK1 => throw new Exception(a.r.낞()),
+            _ when period == Period.MIN1 => TimeSpan.FromDays(10),
+            _ when period == Period.MIN5 => TimeSpan.FromDays(18),
+            _ when period == Period.MIN15 => TimeSpan.FromDays(18),
             _ => throw new Exception(a.r.낞()),
         },
         _ when mode == a.r.넂() => period switch
         {
-            Period.TICK1 => TimeSpan.FromDays(5),
-            Period.MIN1 => TimeSpan.FromDays(20),
-            Period.MIN5 => TimeSpan.FromDays(40),
-            Period.MIN15 => TimeSpan.FromDays(40),
+            _ when period == Period.TICK1 => TimeSpan.FromDays(5),
+            _ when period == Period.MIN1 => TimeSpan.FromDays(20),
+            _ when period == Period.MIN5 => TimeSpan.FromDays(40),
+            _ when period == Period.MIN15 => TimeSpan.FromDays(40),
             _ => throw new Exception(a.r.낞()),
         },
         _ => throw new Exception(a.r.낮())
@@ -726,7 +726,7 @@ public sealed partial class ElraZo : Vendor
                     Balance = (double)balances.TotalCash,
                     NettingType = NettingType.OneWayMode,
                     AccountAdditionalInfo =
-                        GetAccountInfo(
+                        CreateAccountAdditionalInfo(
                             profile,
                             account,
                             balances)

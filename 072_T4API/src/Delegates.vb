@@ -67,6 +67,9 @@ Public Class MarketListEventArgs
     Enum StatusType
         Success
         ContractNotFoundOrPermissioned
+        ' Names 001 (MilaTro) uses: a reply with the markets, and the reply that ends a request without markets.
+        Complete = Success
+        Final = ContractNotFoundOrPermissioned
     End Enum
 
     Public ReadOnly Markets As MarketList

@@ -1164,6 +1164,12 @@ Public Class Host
         Return oSubmission.Send().First()
     End Function
 
+    ' With a time type, but no trail or activation (the form 001 calls).
+    Public Function SubmitOrder(poAccount As Account, poMarket As Market, penBuySell As BuySell, penPriceType As PriceType, penTimeType As TimeType, piVolume As Integer,
+                                poLimitPrice As Decimal?, poStopPrice As Decimal?, psTag As String) As Order
+        Return SubmitOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, poLimitPrice, poStopPrice, psTag, Nothing, ActivationType.None, Nothing)
+    End Function
+
     Public Function SubmitOrder(poAccount As Account, poMarket As Market, penBuySell As BuySell, penPriceType As PriceType, penTimeType As TimeType, piVolume As Integer,
                                 poLimitPrice As Decimal?, poStopPrice As Decimal?, psTag As String, poTrailPrice As Decimal?, penActivationType As ActivationType, poActivationData As ActivationData) As Order
         Dim oSubmission As OrderSubmissionBatch = GetOrderSubmission()

@@ -24,7 +24,7 @@ public partial class DayBarMessageFromHistoryCreator : IDisposable
     /// <summary>How many symbols' histories are loaded at the same time.</summary>
     public int GenerationThreadsCount { get; set; } = 1;
 
-    public void Initialize()
+    public override void Initialize()
     {
         this.generationSlots = new SemaphoreSlim(Math.Max(1, this.GenerationThreadsCount));
         this.currentDay = Core.Instance.TimeUtils.DateTimeUtcNow.Date;
@@ -66,6 +66,7 @@ public partial class DayBarMessageFromHistoryCreator : IDisposable
                 Volume = bars.Sum(b => b.Volume),
                 Ticks = bars.Sum(b => b.Ticks)
             };
+            this.CorrectDayBar?.Invoke(dayBar);
             this.dayBars[symbolId] = dayBar;
             this.PushMessage?.Invoke(Copy(dayBar));
         }

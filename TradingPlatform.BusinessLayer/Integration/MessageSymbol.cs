@@ -19,8 +19,14 @@ public partial class MessageSymbol : MessageSymbolInfo
     public double MaxLot { get; set; } = double.MaxValue;
     [ProtoMember(11)]
     public double LotStep { get; set; } = 1;
+    /// <summary>The tick size; a vendor that gives only a tick list (e.g. 035's Oanda and Quandl) has the list's first tick.</summary>
     [ProtoMember(12)]
-    public double TickSize { get; set; } = 0.01;
+    public double TickSize
+    {
+        get => this.tickSize ?? this.VariableTickList?.FirstOrDefault()?.TickSize ?? 0.01;
+        set => this.tickSize = value;
+    }
+    private double? tickSize;
 
     public MessageSymbol()
     { }

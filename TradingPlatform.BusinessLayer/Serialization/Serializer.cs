@@ -7,7 +7,8 @@ public static class Serializer
 {
     public const string ROOT = "Items";
 
-    public static void SerializeXML(string path, IEnumerable<IXElementSerialization> items)
+    /// <summary>Writes the objects to the file; true once it is written (a failed write throws).</summary>
+    public static bool SerializeXML(string path, IEnumerable<IXElementSerialization> items)
     {
         var root = new XElement(ROOT);
         foreach (var item in items ?? Enumerable.Empty<IXElementSerialization>())
@@ -20,6 +21,7 @@ public static class Serializer
         if (!string.IsNullOrEmpty(folder))
             Directory.CreateDirectory(folder);
         new XDocument(root).Save(path);
+        return true;
     }
 
     public static List<IXElementSerialization> DeserializeXML(string path, DeserializationInfo deserializationInfo = null)

@@ -15,6 +15,8 @@ public abstract class BufferedProcessor<T> : IDisposable
 
     public bool IsRunning { get; private set; }
 
+    public BufferedProcessorState State => this.IsRunning ? BufferedProcessorState.Running : BufferedProcessorState.Stopped;
+
     public int Count => this.queue.Count;
 
     public void Push(T item)

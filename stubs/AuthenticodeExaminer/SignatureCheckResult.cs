@@ -7,6 +7,7 @@ public enum SignatureCheckResult
     Valid = 0,
     AllSignaturesVerified = 0,
     Success = 0,
+    AllOk = 0,
     NoSignature = unchecked((int)0x800B0100),
     BadDigest = unchecked((int)0x80096010),
     UnknownProvider = unchecked((int)0x800B0001),

@@ -249,7 +249,7 @@ namespace MilaTro
 
                 // Detaches the handlers attached in GetAccounts and OnConnected before disposal,
                 // so no late event reaches this instance.
-                foreach (var account in host.Accounts)
+                foreach (T4.API.Account account in host.Accounts)
                     {
                     account.AccountUpdate -= Account_AccountUpdate;
                     account.PositionUpdate -= Account_PositionUpdate;
@@ -767,8 +767,11 @@ namespace MilaTro
             k.ExchangeId = l.ExchangeID;
             k.SymbolType = ToSymbolType(l.ContractType);
             k.HistoryType = TradingPlatform.BusinessLayer.HistoryType.Last;
-            k.MinLot = 1;
-            k.LotStep = (double)l.VolumeIncrement;
+            if (k is MessageSymbol ks) // lot sizes are members of MessageSymbol only
+            {
+            ks.MinLot = 1;
+            ks.LotStep = (double)l.VolumeIncrement;
+            }
 
             switch (k.SymbolType)
                 {
@@ -1328,7 +1331,7 @@ namespace MilaTro
             {
                 var accounts = new List<MessageAccount>();
 
-                foreach (var info in host.Accounts)
+                foreach (T4.API.Account info in host.Accounts)
                 {
                     if (token.IsCancellationRequested)
                         return accounts;
@@ -1368,7 +1371,7 @@ namespace MilaTro
             {
                 var orders = new List<MessageOpenOrder>();
 
-                foreach (var account in host.Accounts)
+                foreach (T4.API.Account account in host.Accounts)
                 {
                     foreach (var order in account.Orders)
                     {
@@ -1808,7 +1811,7 @@ namespace MilaTro
         {
             return v switch
             {
-                T4.TimeType.DAY => TimeInForce.Day,
+                T4.TimeType.Day => TimeInForce.Day,
                 T4.TimeType.FOK => TimeInForce.FOK,
                 T4.TimeType.GTC => TimeInForce.GTC,
                 T4.TimeType.GTD => TimeInForce.GTD,
@@ -1820,7 +1823,7 @@ namespace MilaTro
         {
             switch (t)
             {
-                case TimeInForce.Day: return T4.TimeType.DAY;
+                case TimeInForce.Day: return T4.TimeType.Day;
                 case TimeInForce.FOK: return T4.TimeType.FOK;
                 case TimeInForce.GTC: return T4.TimeType.GTC;
                 case TimeInForce.GTD: return T4.TimeType.GTD;

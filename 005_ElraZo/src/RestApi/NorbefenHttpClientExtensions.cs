@@ -321,7 +321,7 @@ internal static class NorbefenHttpClientExtensions
         {
             {
                 "symbols",
-                string.Join("%2C", symbols)
+                string.Join(",", symbols)
             },
             {
                 "greeks",

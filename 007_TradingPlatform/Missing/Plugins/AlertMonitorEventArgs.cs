@@ -1,4 +1,6 @@
-namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions;
+using TradingPlatform.BusinessLayer;
+
+namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
 
 /// <summary>An alert monitor changed (its state, its settings) or fired.</summary>
 public class AlertMonitorEventArgs : EventArgs
@@ -18,6 +20,9 @@ public class AlertMonitorEventArgs : EventArgs
 public class AlertsManagerEventArgs : EventArgs
 {
     public IAlertMonitor AlertMonitor { get; init; }
+
+    /// <summary>Whether the monitor was created, changed or deleted.</summary>
+    public EntityLifecycle Lifecycle { get; init; }
 
     public AlertsManagerEventArgs()
     { }

@@ -65,15 +65,15 @@ namespace DeribitVendor
                 {
                     // The result of this constructor is discarded. Only customItem, demoItem and
                     // nMode are used below.
-                    new SelectItem(name: a.j.냙(), value: a.j.냙());
+                    new SelectItem(text: a.j.냙(), value: a.j.냙());
 
-                    SelectItem customItem = new SelectItem(name: a.j.넅(), value: a.j.넅());
+                    SelectItem customItem = new SelectItem(text: a.j.넅(), value: a.j.넅());
 
-                    SelectItem demoItem = new SelectItem(name: a.j.냑(), value: Vendor.CONNECTION_DEMO);
+                    SelectItem demoItem = new SelectItem(text: a.j.냑(), value: Vendor.CONNECTION_DEMO);
 
                     // Serves as both the default selection and a list entry, so a new connection
                     // starts in live mode.
-                    SelectItem nMode = new SelectItem(name: a.j.나(), value: Vendor.CONNECTION_REAL);
+                    SelectItem nMode = new SelectItem(text: a.j.나(), value: Vendor.CONNECTION_REAL);
 
                     new SettingItemRelationEnability(Vendor.CONNECTION, customItem);
 

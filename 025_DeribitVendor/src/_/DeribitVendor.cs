@@ -131,7 +131,7 @@ namespace 냎
         }
     }
 
-    internal class DeribitVendorBase : Vendor
+    internal partial class DeribitVendorBase : Vendor
     {
         /// <summary>
         /// Raised through RaiseMessage, which isolates the platform from handler exceptions.

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using VwapItem = HistoryProcessorVwap.VwapHistoryItem;
 
 namespace HistoryProcessorContainer
 {
@@ -97,7 +98,7 @@ namespace HistoryProcessorContainer
                 CumulativeVolume = CumulativeVolumeSumm,
                 CumulativePriceMVolume = CumulativeVolumePricePreviousSumm,
                 MPDCoefficient = (PriceHigh - PriceLow) / 2.0,
-                Direction = item.Close > vwap ? TradingPlatform.BusinessLayer.Abstractions.VwapDirection.Up : TradingPlatform.BusinessLayer.Abstractions.VwapDirection.Down
+                Direction = item.Close > vwap ? VwapDirection.Up : VwapDirection.Down
             };
             RightRangeTime = item.Time;
 

@@ -6,6 +6,7 @@ using System.Linq;
 using System.Threading;
 
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Misc;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.Extensions;
 

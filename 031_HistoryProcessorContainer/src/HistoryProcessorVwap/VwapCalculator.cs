@@ -4,6 +4,8 @@ using System.Linq;
 using HistoryProcessorVwap.Models;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
+using VwapRange = HistoryProcessorContainer.VwapSourceBase;
+using IntradayRollingVwapRange = HistoryProcessorContainer.VwapSourcePerBar;
 
 namespace HistoryProcessorVwap;
 
@@ -94,7 +96,7 @@ internal sealed class VwapCalculator : IDisposable
                     this.DataType,
                     this.StdCalculationType)
                 {
-                    RollingPeriod = this.rollingPeriod
+                    OtherBarsInRow = this.rollingPeriod
                 };
                 break;
         }

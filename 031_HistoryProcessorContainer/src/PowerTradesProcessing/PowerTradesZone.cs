@@ -5,6 +5,7 @@ namespace PowerTradesProcessing
     using System.Diagnostics.CodeAnalysis;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.PowerTrades;
+    using TradingPlatform.BusinessLayer.Utils;
 
     /// <summary>
     /// One open candidate zone. Its price band is fixed from the first trade, and its time window

@@ -85,10 +85,10 @@ abstract class 냭낳 : IDisposable
 
 		냭낳 builder = renkoStyle switch
 		{
-			RenkoStyle.HighToLowCloseBased => new 너.너낭(true),
-			RenkoStyle.InvertLowHigh => new 너.너넌(false),
-			RenkoStyle.InvertCloseBased => new 너.너넌(true),
-			_ => new 너.너낭(false)
+			RenkoStyle.HighToLowCloseBased => new HistoryProcessorRenko.HistoryProcessorRenkoHL(true),
+			RenkoStyle.InvertLowHigh => new HistoryProcessorRenko.HistoryProcessorRenkoHeikinAshi(false),
+			RenkoStyle.InvertCloseBased => new HistoryProcessorRenko.HistoryProcessorRenkoHeikinAshi(true),
+			_ => new HistoryProcessorRenko.HistoryProcessorRenkoHL(false)
 		};
 
 		builder.ApplySettings(parameters);
@@ -223,7 +223,7 @@ abstract class 냭낳 : IDisposable
 
 		// A change away from an established trend uses the inversion offset. The same trend, or no
 		// trend yet, uses the extension offset.
-		if (_lastTrend != Trend.Undefined && _lastTrend != trend)
+		if (_lastTrend != Trend.Unknown && _lastTrend != trend)
 		{
 			return _inversionOffset;
 		}

@@ -181,7 +181,7 @@ namespace WPFChromiumCreator
 		/// </summary>
 		public MitanoWPFWindow(NativeWindowParameters windowParameters)
 		{
-			base.WindowStyle = windowParameters.WindowStyle;
+			base.WindowStyle = (WindowStyle)windowParameters.WindowStyle;
 			originalResizeMode = windowParameters.ResizeMode;
 			UpdateResizeMode();
 			base.WindowStartupLocation = WindowStartupLocation.Manual;
@@ -789,7 +789,7 @@ namespace WPFChromiumCreator
 						return ((INativeWindow)window).WindowState;
 					}
 				}
-				return base.WindowState;
+				return (NativeWindowState)base.WindowState;
 			}
 			set
 			{
@@ -810,7 +810,7 @@ namespace WPFChromiumCreator
 				{
 					rectangle = restoreBoundsNative;
 				}
-				base.WindowState = value;
+				base.WindowState = (WindowState)value;
 				if (!rectangle.IsEmpty)
 				{
 					Bounds = rectangle;
@@ -1103,7 +1103,7 @@ namespace WPFChromiumCreator
 			}
 			else
 			{
-				base.ResizeMode = originalResizeMode;
+				base.ResizeMode = (ResizeMode)originalResizeMode;
 			}
 		}
 
@@ -1330,7 +1330,7 @@ namespace WPFChromiumCreator
 			}
 			else if (e.Key == Key.Up || e.Key == Key.Down || e.Key == Key.Left || e.Key == Key.Right)
 			{
-				if (ProcessKeyDown(e.Key, false))
+				if (ProcessKeyDown(e.Key.ToNative(), false))
 				{
 					e.Handled = true;
 				}
@@ -1348,7 +1348,7 @@ namespace WPFChromiumCreator
 			repeatedKeyState.TryGetValue(key, out bool isRepeated);
 			repeatedKeyState[key] = true;
 			base.OnKeyDown(e);
-			if (ProcessKeyDown(key, isRepeated))
+			if (ProcessKeyDown(key.ToNative(), isRepeated))
 			{
 				e.Handled = true;
 			}
@@ -1367,7 +1367,7 @@ namespace WPFChromiumCreator
 			Key key = (e.Key == Key.System) ? e.SystemKey : e.Key;
 			repeatedKeyState[key] = false;
 			base.OnKeyUp(e);
-			if (ProcessKeyUp(key))
+			if (ProcessKeyUp(key.ToNative()))
 			{
 				e.Handled = true;
 			}
@@ -1435,9 +1435,9 @@ namespace WPFChromiumCreator
 			{
 				restData[i - 1] = array[i];
 			}
-			NativeDragEventArgs nativeDragEventArgs = new NativeDragEventArgs(e.Effects, data, restData, new System.Drawing.Point((int)position.X, (int)position.Y));
+			NativeDragEventArgs nativeDragEventArgs = new NativeDragEventArgs((NativeDragDropEffects)e.Effects, data, restData, new System.Drawing.Point((int)position.X, (int)position.Y));
 			this.OnDragOverNative?.Invoke(nativeDragEventArgs);
-			e.Effects = nativeDragEventArgs.Effects;
+			e.Effects = (DragDropEffects)nativeDragEventArgs.Effects;
 			e.Handled = nativeDragEventArgs.Handled;
 		}
 
@@ -1751,7 +1751,7 @@ namespace WPFChromiumCreator
 			nativeGridDefinition.Rows = new List<NativeGridItemDefinitionDefinition>();
 			for (int i = 0; i < content.RowDefinitions.Count; i++)
 			{
-				nativeGridDefinition.Rows.Add(new NativeGridItemDefinitionDefinition(sizeInPixels: false, 100)
+				nativeGridDefinition.Rows.Add(new NativeGridItemDefinitionDefinition(autoSize: false, 100)
 				{
 					AutoSize = (content.RowDefinitions[i].Height == GridLength.Auto),
 					Size = (int)System.Math.Round(content.RowDefinitions[i].ActualHeight)
@@ -1861,6 +1861,7 @@ namespace WPFChromiumCreator
 
 		bool INativeControl.IsEnabled
 		{
+			get => base.IsEnabled;
 			set
 			{
 				base.IsEnabled = value;

@@ -27,7 +27,7 @@ namespace WPFChromiumCreator
     using Point = System.Windows.Point;
     using Window = System.Windows.Window;
 
-    internal sealed class NativeHTMLControl : ChromiumWebBrowser, IHTMLNativeControl
+    internal sealed partial class NativeHTMLControl : ChromiumWebBrowser, IHTMLNativeControl
     {
         private class OutputJSEventHolder
         {
@@ -151,9 +151,9 @@ namespace WPFChromiumCreator
 
         public event Action CloseByLifeSpan;
 
-        string IHTMLNativeControl.Address { set { this.Address = value; } }
+        string IHTMLNativeControl.Address { get { return this.Address; } set { this.Address = value; } }
 
-        bool INativeControl.IsEnabled { set { this.IsEnabled = value; } }
+        bool INativeControl.IsEnabled { get { return this.IsEnabled; } set { this.IsEnabled = value; } }
         private string currentHTMLPath;
         private string currentHTML;
         private readonly Dictionary<string, Dictionary<string, List<JavaScriptHandler>>> handlersCache = new();

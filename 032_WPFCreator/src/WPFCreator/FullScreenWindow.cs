@@ -163,7 +163,7 @@ namespace WPFCreator
         {
             if (restoreWindow != null)
             {
-                restoreWindow.ProcessKeyDown(e.Key == Key.System ? e.SystemKey : e.Key);
+                restoreWindow.ProcessKeyDown((e.Key == Key.System ? e.SystemKey : e.Key).ToNative(), false);
 
                 e.Handled = true;
             }
@@ -175,7 +175,7 @@ namespace WPFCreator
         {
             if (restoreWindow != null)
             {
-                restoreWindow.ProcessKeyUp(e.Key == Key.System ? e.SystemKey : e.Key);
+                restoreWindow.ProcessKeyUp((e.Key == Key.System ? e.SystemKey : e.Key).ToNative());
 
                 e.Handled = true;
             }

@@ -417,6 +417,7 @@ namespace WPFCreator
 
         bool INativeControl.IsEnabled
         {
+            get => IsEnabled;
             set => IsEnabled = value;
         }
 

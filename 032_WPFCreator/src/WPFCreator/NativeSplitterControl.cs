@@ -96,6 +96,7 @@ namespace WPFCreator
 
         bool INativeControl.IsEnabled
         {
+            get => IsEnabled;
             set => IsEnabled = value;
         }
 

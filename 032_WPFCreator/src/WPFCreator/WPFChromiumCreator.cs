@@ -1,3 +1,9 @@
+using System.Reflection;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Media;
+using TradingPlatform.BusinessLayer;
+using Application = TradingPlatform.PresentationLayer.Plugins.Application;
 using CefSharp;
 using CefSharp.Wpf;
 using Microsoft.Win32;
@@ -331,8 +337,8 @@ namespace WPFCreator
 					{
 						switch (result)
 						{
-							case MessageBoxResult.OK:
-							case MessageBoxResult.Yes:
+							case TradingPlatform.PresentationLayer.Plugins.MessageBoxResult.OK:
+							case TradingPlatform.PresentationLayer.Plugins.MessageBoxResult.Yes:
 								comboItem.Action?.Invoke();
 								return;
 						}

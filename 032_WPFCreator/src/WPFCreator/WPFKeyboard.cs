@@ -23,5 +23,5 @@ internal class WPFKeyboard : INativeKeyboard
     }
 
     public bool IsKeyDown(NativeKey key)
-        => Keyboard.IsKeyDown(key);
+        => Keyboard.IsKeyDown(key.ToWpf());
 }

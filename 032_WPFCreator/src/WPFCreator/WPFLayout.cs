@@ -20,20 +20,20 @@ public class WPFLayout : BindableEntity, INativeLayout
 
     public NativeHorizontalAlignment HorizontalAlignment
     {
-        get => FrameworkElement.HorizontalAlignment;
+        get => (NativeHorizontalAlignment)FrameworkElement.HorizontalAlignment;
         set
         {
-            FrameworkElement.HorizontalAlignment = value;
+            FrameworkElement.HorizontalAlignment = (HorizontalAlignment)value;
             ValueChanged?.Invoke();
         }
     }
 
     public NativeVerticalAlignment VerticalAlignment
     {
-        get => FrameworkElement.VerticalAlignment;
+        get => (NativeVerticalAlignment)FrameworkElement.VerticalAlignment;
         set
         {
-            FrameworkElement.VerticalAlignment = value;
+            FrameworkElement.VerticalAlignment = (VerticalAlignment)value;
             ValueChanged?.Invoke();
         }
     }
@@ -175,11 +175,11 @@ public class WPFLayout : BindableEntity, INativeLayout
         public static void SetRelativeLayout(FrameworkElement control, Window parent, NativeThickness values, NativeThickness fixedValues)
         {
             var binding = new MultiBinding();
-            binding.Bindings.Add(new Binding("ActualWidth") { Source = parent });
-            binding.Bindings.Add(new Binding("ActualHeight") { Source = parent });
+            binding.Bindings.Add(new System.Windows.Data.Binding("ActualWidth") { Source = parent });
+            binding.Bindings.Add(new System.Windows.Data.Binding("ActualHeight") { Source = parent });
             // WindowState is bound only so the margin is recalculated when the window is maximised
             // or restored.
-            binding.Bindings.Add(new Binding("WindowState") { Source = parent });
+            binding.Bindings.Add(new System.Windows.Data.Binding("WindowState") { Source = parent });
             binding.Converter = new WidthHeightToMarginConverter(parent) 
                                 { MarginRelative = values, MarginNonClient = fixedValues };
             control.SetBinding(FrameworkElement.MarginProperty, binding);

@@ -2,7 +2,7 @@ using IBApi;
 using InteractiveBrokersVendor;
 using System.Text.Json;
 using ScreenerDataModelsLibrary.Enums;
-using ScreenerDataModelsLibrary.Extensions;
+
 
 namespace InteractiveBrokersVendor;
 

@@ -18,6 +18,7 @@ using System.Runtime.CompilerServices;
 using System.Threading;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
+using Order = IBApi.Order;
 
 namespace InteractiveBrokersVendor;
 

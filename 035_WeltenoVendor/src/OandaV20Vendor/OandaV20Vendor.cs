@@ -291,7 +291,7 @@ namespace OandaV20Vendor
 
         public override void OnConnected(CancellationToken token)
         {
-            var timeSyncInMs = Core.Instance.TimeUtils.ServerTimeOffset;
+            var timeSyncInMs = Core.Instance.TimeUtils.ServerTimeOffset.TotalMilliseconds;
             // The offset is in milliseconds. Anything beyond 2 minutes triggers the warning. A
             // positive offset is reported as the local clock being behind.
             if (Math.Abs(timeSyncInMs) > TimeSpan.FromMinutes(2).TotalMilliseconds)
@@ -348,7 +348,7 @@ namespace OandaV20Vendor
             AccountsResponce accounts;
             try
             {
-                accounts = Rest.GetAccountList(this.httpClient, settings:null, token: token);
+                accounts = Rest.GetAccountList(this.httpClient, user: null, cancellationToken: token);
             }
             catch (WebException wEx)
             {
@@ -456,7 +456,7 @@ namespace OandaV20Vendor
 
         public override IList<MessageSymbol> GetSymbols(CancellationToken token)
         {
-            InstrumentsResponce instrumentsResponce = Rest.GetAllInstruments(httpClient, this.accountsSummaryOanda.Values.First().Id, null, token: token);
+            InstrumentsResponce instrumentsResponce = Rest.GetAllInstruments(httpClient, this.accountsSummaryOanda.Values.First().Id, null, cancellationToken: token);
             if (instrumentsResponce.Instruments == null && !instrumentsResponce.Instruments.Any())
             {
                 throw new Exception("No any symbols available to load");

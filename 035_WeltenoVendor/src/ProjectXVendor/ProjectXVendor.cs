@@ -614,7 +614,7 @@ namespace ProjectXVendor
             {
                 AccountId = accId,
                 ContractId = contract.Id,
-                Side = (uint)parameters.Side == 0 ? 0u : 1u,
+                Side = (uint)parameters.Side == 0 ? 0 : 1,
                 Size = (int)parameters.Quantity
             };
 

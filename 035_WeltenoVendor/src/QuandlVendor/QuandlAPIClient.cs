@@ -13,9 +13,9 @@ internal static class QuandlAPIClient
 {
 	#region Consts
 
-	private const string API_DATABASES_ADDRESS = "https://www.quandl.com/api/v3/databases.json";
-	private const string API_DATASETS_ADDRESS = "https://www.quandl.com/api/v3/datasets.json";
-	private const string API_HISTORY_ADRESS = "https://www.quandl.com/api/v3/datasets/";
+	internal static string API_DATABASES_ADDRESS = "https://www.quandl.com/api/v3/databases.json";
+	internal static string API_DATASETS_ADDRESS = "https://www.quandl.com/api/v3/datasets.json";
+	internal static string API_HISTORY_ADRESS = "https://www.quandl.com/api/v3/datasets/";
 
 	private const string API_COLUMN = "api_key";
 	private const string QUERY_COLUMN = "query";

@@ -543,7 +543,7 @@ namespace miriNexV20Vendor
 		{
 			lock (loker)
 			{
-				if (waiters.ContainsKey(message.clientMsgId))
+				if (message.clientMsgId != null && waiters.ContainsKey(message.clientMsgId))
 				{
 					waiters[message.clientMsgId].Response = message;
 					waiters.Remove(message.clientMsgId);

@@ -10,6 +10,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
 using Account = TradingPlatform.BusinessLayer.Account;
 using Broker = miriNexV20Vendor.Broker;
 using Consts = miriNexV20Vendor.Consts;

@@ -58,7 +58,7 @@ namespace TradingPlatform.PresentationLayer
         public const string MessageBoxLocalizationGroup = "{Constants.MessageBoxLocalizationGroup}";
         public const string NetVisorDepthOfMarketPluginName = "{Constants.NetVisorDepthOfMarketPluginName}";
         public const string NotificationPanelName = "{Constants.NotificationPanelName}";
-        public const string NumberOfSettingGroupsLoaded = "{Constants.NumberOfSettingGroupsLoaded}";
+        public const string NumberOfSettingGroupsLoaded = "{{Constants.NumberOfSettingGroupsLoaded}}"; // a format string: the braces escaped
         public const string OneClickToolsPluginName = "{Constants.OneClickToolsPluginName}";
         public const string OptionsTablePluginName = "{Constants.OptionsTablePluginName}";
         public const string OptionsTradingPluginName = "{Constants.OptionsTradingPluginName}";
@@ -82,7 +82,7 @@ namespace TradingPlatform.PresentationLayer
         public const string SafeTemplatesToLocalFile = "{Constants.SafeTemplatesToLocalFile}";
         public const string SaveSettings = "{Constants.SaveSettings}";
         public const string SaveWorkspacesLog = "{Constants.SaveWorkspacesLog}";
-        public const string SavedSettingOnDiskLog = "{Constants.SavedSettingOnDiskLog}";
+        public const string SavedSettingOnDiskLog = "{{Constants.SavedSettingOnDiskLog}}"; // a format string: the braces escaped
         public const string SavingGeneralSettingsLog = "{Constants.SavingGeneralSettingsLog}";
         public const string ScreenCheckIgnoredPlugin = "{Constants.ScreenCheckIgnoredPlugin}";
         public const string SessionPanelName = "{Constants.SessionPanelName}";

@@ -16,11 +16,13 @@ namespace TradingPlatform.PresentationLayer
             this.themesManager = new ThemesManager();
             this.windowsFormsManager = new WorkspacesManager();
             this.exporterManager = new ExporterManager();
+            this.alertsManager = new CustomActions.AlertsManager();
             this.templatesManager = new TemplatesManager();
             this.indicatorsTemplatesManager = new IndicatorsTemplatesManager();
             this.LinkingManager = new LinkingManager();
             this.vsConnectionManager = new VsConnectionManager();
             this.privacySettings = new PrivacySettings();
+            this.hotkeys = new System.Collections.Generic.List<Plugins.Hotkeys.Hotkey>();
         }
 
         /// <summary>Starts the auto-save countdown anew (after a workspace was added, renamed or changed).</summary>

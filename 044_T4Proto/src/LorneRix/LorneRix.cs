@@ -146,7 +146,8 @@ public partial class LorneRix : Vendor
         if (settingIsSubscribeSymbols?.Value is bool isSubscribeSymbols)
             _isSubscribeSymbols = isSubscribeSymbols;
 
-        var environment = envItem.Value.ToString() == Vendor.CONNECTION_DEMO ? ValvatixEnvironment.Demo() : ValvatixEnvironment.Live();
+        _isDemo = envItem.Value.ToString() == Vendor.CONNECTION_DEMO;
+        var environment = _isDemo ? ValvatixEnvironment.Demo() : ValvatixEnvironment.Live();
 
         // Create test
         _valvatixClient = new ValvatixClient(prefix, username, password, environment);
@@ -394,7 +395,7 @@ public partial class LorneRix : Vendor
                     ExpirationDate = GetExpirationDate(symbol.ExpiryDateCode, out var expirationDate) ? expirationDate : default,
                     AvailableFutures = AvailableDerivatives.Custom,
                     AvailableOptions = AvailableDerivatives.Custom,
-                    FutureContractType = IsContractFuture(symbol.Id) ? FutureContractType.Continuous : null
+                    FutureContractType = IsContractFuture(symbol.Id) ? FutureContractType.Continuous : default
                 };
 
                 // Check cache
@@ -470,7 +471,7 @@ public partial class LorneRix : Vendor
                 SymbolType = ValvatixTypeConverters.ToDerivativeType(symbol.SymbolType),
                 ExpirationDate = GetExpirationDate(symbol.ExpiryDateCode, out var expirationDate) ? expirationDate : default,
                 Description = symbol.Description,
-                FutureContractType = IsContractFuture(symbol.Id) ? FutureContractType.Continuous : null
+                FutureContractType = IsContractFuture(symbol.Id) ? FutureContractType.Continuous : default
             };
 
             // Check cache
@@ -1127,8 +1128,8 @@ public partial class LorneRix : Vendor
         {
             // Setting the response releases the waiting PlaceOrder. It needs the order id, because
             // that id becomes the result of the placement.
-            responseWaiter.isFinish = true;
             responseWaiter.Response = protoOrder.OrderId;
+            responseWaiter.isFinish = true;
         }
 
         // 2 - Push order to TWP core
@@ -1343,7 +1344,7 @@ public partial class LorneRix : Vendor
             NameKey = LorneRix.AdditionalParameterIdRTSDenominator,
             ToolTipKey = LorneRix.AdditionalParameterIdRTSDenominator,
             DataType = ComparingType.Integer,
-            Value = symbol.RTSNumerator,
+            Value = symbol.RTSDenominator,
             SortIndex = 150
         });
         

@@ -20,6 +20,9 @@ Public Enum APIServerType
     failover1 = 21
     failover2 = 22
     rtd = 23
+    ' Names 001 (MilaTro) uses: the demo and real servers of its connection radio.
+    APIServerTypeDemo = Simulator
+    APIServerTypeReal = Live
 End Enum
 
 Public Enum APISystem

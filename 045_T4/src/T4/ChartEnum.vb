@@ -45,6 +45,8 @@ Namespace T4
         RequestFailed = Failed
         Initialized
         Loading
+        ' Names 001 (MilaTro) uses: a failed request.
+        [Error] = Failed
     End Enum
 
     ''' <summary>
@@ -101,6 +103,12 @@ Namespace T4
         Quotes = 21
         Levels = 22
         ActiveMarket = 23
+        ' Names 001 (MilaTro) uses: trades and one-unit time bars.
+        Trades = Tick
+        TimeSeconds = Second
+        TimeMinutes = Minute
+        TimeHours = Hour
+        TimeDays = Day
     End Enum
 
     Public Enum ChartDataFormat
@@ -153,6 +161,9 @@ Namespace T4
         MarketDefinition
         SOF
         ModeChange = MarketMode
+        ' Names 001 (MilaTro) uses: a trade, and a closed bar.
+        Trades = Trade
+        TimeBarClose = TradeBar
     End Enum
 
     ''' <summary>

@@ -187,6 +187,8 @@ Public Enum OrderStatus
     Closed = Finished
     FullyFilled = Finished
     Inactive = Held
+    ' Names 001 (MilaTro) uses: an order that is done (filled, or the rest pulled).
+    Complete = Finished
 End Enum
 
 Public Enum OrderTemplateType
@@ -653,6 +655,10 @@ Public Enum PriceType
     HitOnStop = 20
     OffEnd = 21
     TrailMarket = 22
+    ' Names 001 (MilaTro) uses: stop market, stop limit, and the order that flattens the position in a contract.
+    [Stop] = StopMarket
+    PricedStop = StopLimit
+    ThisContract = Flatten
 End Enum
 
 Public Enum PrimaryUserType

@@ -3931,6 +3931,30 @@ Namespace T4
         UserMustAcceptLegalAgreement = 49
         ConnectionNotAvailable = 60
         FailedComplexity = PasswordChangeFailed
+        ' Names 001 (MilaTro) uses: the four first stand for members above; the others have none and are new values (from 100).
+        InvalidVersion = IncorrectVersion
+        BadLicense = ApplicationNotValid
+        SystemError = UnexpectedError
+        ConnectionFailed = UnexpectedDisconnect
+        BadUsername = 100
+        BadPassword = 101
+        PinRequired = 102
+        ZeroRedundantConnectionsInPool = 103
+        BadIPAddress = 104
+        BadProgram = 105
+        BadHardware = 106
+        BadPin = 107
+        InProgress = 108
+        AdaptorDisabled = 109
+        BadGatewayAccess = 110
+        AuthenticationServerBufferFull = 111
+        AuthenticationServerCommunicationFailed = 112
+        AuthenticationServerMaxClientsExceeded = 113
+        BadOS = 114
+        BadAuthenticationServerAccess = 115
+        BadAuthenticationServerUsername = 116
+        BadAuthenticationServerPassword = 117
+        BadAccountPin = 118
     End Enum
 
     ''' <summary>

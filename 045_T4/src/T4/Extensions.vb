@@ -197,6 +197,8 @@ Namespace T4
         Outright = None
         Outrights = None
         Normal = None
+        ' Names 001 (MilaTro) uses: an outright (no strategy).
+        StrategyTypeNone = None
     End Enum
 
     ''' <summary>
@@ -315,6 +317,11 @@ Namespace T4
         FillOrKill = CompleteVolume
         AtTheOpening = MarketOnOpen
         AtTheClose = MarketOnClose
+        ' Names 001 (MilaTro) uses: GTC, FOK and IOC stand for members above (its DAY is Day: VB names ignore case); GTD (good till date) is a new value.
+        GTC = GoodTillCancelled
+        FOK = CompleteVolume
+        IOC = ImmediateAndCancel
+        GTD = 6
     End Enum
 
     ''' <summary>

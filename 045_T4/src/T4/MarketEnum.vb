@@ -133,6 +133,15 @@ Namespace T4
         Put = OptionPut
         CallFuture = 36
         CFDOption = 37
+        ' Names 001 (MilaTro) uses: the first five stand for members above; the last three have no member above and are new values.
+        CONTRACT_TYPE_CALL_OPTION = OptionCall
+        CONTRACT_TYPE_PUT_OPTION = OptionPut
+        CONTRACT_TYPE_STOCK_OPTION = [Option]
+        CONTRACT_TYPE_FUTURE = Future
+        CONTRACT_TYPE_INDEX = Index
+        CONTRACT_TYPE_ECONOMIC_ACTUAL = 38
+        CONTRACT_TYPE_STOCK_CFD = 39
+        CONTRACT_TYPE_CRYPTO_CURRENCY = 40
     End Enum
 
     Public Enum EuronextMarketDataType

@@ -31,6 +31,8 @@ Namespace T4
         ShenzhenLevel2 = 26
         Trades = TradeOnly
         NoDepth = TradeOnly
+        ' Names 001 (MilaTro) uses: the normal (smart) buffer.
+        Aggregated = Smart
     End Enum
     ''' <summary>
     ''' Obsolete with the error flag set to True, so any reference to this type stops the build.

@@ -5,6 +5,7 @@ using Newtonsoft.Json;
 
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
 
 namespace 낒
 {
@@ -20,7 +21,7 @@ namespace 낒
         internal static TradingPlatform.BusinessLayer.SymbolType ToSymbolType(this BellaVio.API.ValratecSymbolType symbolType) {
             return symbolType switch
             {
-                BellaVio.API.ValratecSymbolType.Future or BellaVio.API.ValratecSymbolType.Spot => TradingPlatform.BusinessLayer.SymbolType.Futures,
+                BellaVio.API.ValratecSymbolType.Futures or BellaVio.API.ValratecSymbolType.FutureSpread => TradingPlatform.BusinessLayer.SymbolType.Futures,
                 BellaVio.API.ValratecSymbolType.Option => TradingPlatform.BusinessLayer.SymbolType.Options,
                 _ => TradingPlatform.BusinessLayer.SymbolType.Unknown,
             };
@@ -68,11 +69,11 @@ namespace 낒
         /// <summary>
         /// Only buy and sell depth sides are accepted. Null or any other value throws.
         /// </summary>
-        internal static TradingPlatform.BusinessLayer.Integration.QuotePriceType ToQuotePriceType(this BellaVio.API.ValratecDepthLevelSide? side) {
+        internal static TradingPlatform.BusinessLayer.QuotePriceType ToQuotePriceType(this BellaVio.API.ValratecDepthLevelSide? side) {
             return side switch
             {
-                BellaVio.API.ValratecDepthLevelSide.Buy => TradingPlatform.BusinessLayer.Integration.QuotePriceType.Bid,
-                BellaVio.API.ValratecDepthLevelSide.Sell => TradingPlatform.BusinessLayer.Integration.QuotePriceType.Ask,
+                BellaVio.API.ValratecDepthLevelSide.Buy => TradingPlatform.BusinessLayer.QuotePriceType.Bid,
+                BellaVio.API.ValratecDepthLevelSide.Sell => TradingPlatform.BusinessLayer.QuotePriceType.Ask,
                 _ => throw new ArgumentException(a.v.넏() + side),
             };
         }

@@ -9,7 +9,7 @@ namespace 낭;
 internal abstract class MessageBase
 {
     [JsonProperty("MESSAGE")]
-    public required string Message { get; set; }
+    public string Message { get; set; }
 
     [JsonProperty("MID")]
     public long MId { get; set; }

@@ -851,7 +851,7 @@ internal class 낭넌:Vendor
 			// Otherwise it is marked as a calendar contract.
 			if(info.SymbolType==global::TradingPlatform.BusinessLayer.SymbolType.Futures)
 			{
-				info.FutureContractType=((symbol.SymbolType==BellaVio.API.ValratecSymbolType.FutureSpread)?new FutureContractType?(FutureContractType.CSpread):new FutureContractType?(FutureContractType.Calendar));
+				info.FutureContractType=((symbol.SymbolType==BellaVio.API.ValratecSymbolType.FutureSpread)?FutureContractType.CSpread:FutureContractType.Calendar);
 			}
 		}
 	}

@@ -7,6 +7,7 @@ using Com.Lmax.Api.OrderBook;
 using Com.Lmax.Api.Position;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using OrderType = Com.Lmax.Api.Order.OrderType;
 
 namespace LMAXVendor
 {

@@ -17,17 +17,19 @@ namespace LMAXVendor
 
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
+    using TradingPlatform.BusinessLayer.Utils;
 
     using Order = Com.Lmax.Api.Order.Order;
     using OrderType = Com.Lmax.Api.Order.OrderType;
     using TimeInForce = TradingPlatform.BusinessLayer.TimeInForce;
+    using OrderStatus = TradingPlatform.BusinessLayer.OrderStatus;
     using Shared = global::낗;
 
 
     /// <summary>
     /// Integration vendor for the LMAX 
     /// </summary>
-    public sealed class LMAXVendor : Vendor
+    public sealed partial class LMAXVendor : Vendor
     {
         #region Static
 
@@ -473,7 +475,7 @@ namespace LMAXVendor
 
         public override void OnConnected(CancellationToken token)
         {
-            int serverTimeOffset = Core.Instance.TimeUtils.ServerTimeOffset;
+            int serverTimeOffset = (int)Core.Instance.TimeUtils.ServerTimeOffset.TotalMilliseconds;
 
             // Offsets of more than two minutes (120000 ms) between server and local clocks produce
             // an informational ticket showing the size and direction of the gap.
@@ -1200,11 +1202,11 @@ namespace LMAXVendor
 
                     switch (bars.Period.BasePeriod)
                     {
-                        case BasePeriod.DAY:
+                        case BasePeriod.Day:
                             fromTicks = nowtm.Date.Ticks;
                             break;
 
-                        case BasePeriod.MIN:
+                        case BasePeriod.Minute:
                             fromTicks = new DateTime(
                                 nowtm.Year,
                                 nowtm.Month,
@@ -1223,10 +1225,10 @@ namespace LMAXVendor
                 // through a recursive call that uses the same rules; other periods throw.
                 switch (bars.Period.BasePeriod)
                 {
-                    case BasePeriod.MIN:
+                    case BasePeriod.Minute:
                         barsRequestParameter.Aggregation = new HistoryAggregationTime(Period.MIN1, bars.HistoryType);
                         break;
-                    case BasePeriod.DAY:
+                    case BasePeriod.Day:
                         barsRequestParameter.Aggregation = new HistoryAggregationTick(HistoryType.Last);
                         break;
                     default:

@@ -1,8 +1,8 @@
 using DxFeedVendor;
 using DxFeedVendor.Internal;
 using TradingEmulator.TradingSimulationWithExternalSorce;
+using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
-using a = DxFeedVendor.a;
 
 namespace DxFeedVendor
 {
@@ -42,7 +42,7 @@ namespace DxFeedVendor
         {
             // The source vendor is created once per instance and reused across Connect calls.
             _vendor = new DxFeedSourceVendor();
-            ((DxFeedVendorBase)_vendor).NewMessage += OnMessage;
+            ((DxFeedCommonVendor)_vendor).NewMessage += OnMessage;
 
             // Re-raising base messages through this class's event keeps one outlet for feed and
             // simulator output.

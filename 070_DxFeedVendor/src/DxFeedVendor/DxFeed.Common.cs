@@ -19,8 +19,6 @@ using com.dxfeed.api.candle;
 using com.dxfeed.api.data;
 using com.dxfeed.api.events;
 using com.dxfeed.ipf;
-using com.dxfeed.sub;
-using com.dxfeed.sym;
 using com.dxfeed.native;
 using DxFeedVendor.API.Models;
 using DxFeedVendor.API;
@@ -984,7 +982,7 @@ namespace DxFeedVendor
 				}
 
 				// Futures that are neither a product nor a spread end up as NotDefined.
-				messageSymbol.FutureContractType ??= FutureContractType.NotDefined;
+				if (messageSymbol.FutureContractType == default) messageSymbol.FutureContractType = FutureContractType.NotDefined;
 
 				// Futures with a positive multiplier are quoted futures-style.
 				messageSymbol.QuotingType = multiplier > 0 ? SymbolQuotingType.FuturesStyle : SymbolQuotingType.Normal;

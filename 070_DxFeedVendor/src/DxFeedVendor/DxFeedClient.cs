@@ -3,7 +3,6 @@ using com.dxfeed.api.candle;
 using com.dxfeed.api.connection;
 using com.dxfeed.api.data;
 using com.dxfeed.api.events;
-using com.dxfeed.api.model;
 using com.dxfeed.io;
 using com.dxfeed.native;
 using DxFeedVendor.API;
@@ -24,6 +23,7 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 
 namespace DxFeedVendor
 {
@@ -33,6 +33,10 @@ namespace DxFeedVendor
     /// </summary>
     internal class DxFeedClient : IDisposable, IDxQuoteListener, IDxEventListener, IDxTimeAndSaleListener
     {
+        /// <summary>The candle and tick history services of the development and production feeds.</summary>
+        internal static string CandledataDevUrl = "https://rosso.dxfeed.com/candledata";
+        internal static string CandledataProdUrl = "https://valpolicella.dxfeed.com/candledata";
+
         private NativeConnection connection;
         private HttpClient httpClient;
         private readonly IDictionary<string, HistoryCandleListener> candleListenersCache;
@@ -77,7 +81,7 @@ namespace DxFeedVendor
             ActiveSubscriptions = [];
             tradeEventKeyObject = new object();
             // dx feed allows 5 candle history requests in 1 second
-            candledataWaiter = new DxFeedLimitWaiter(count: 5, interval: TimeSpan.FromSeconds(1));
+            candledataWaiter = new DxFeedLimitWaiter(requestsCount: 5, perTime: TimeSpan.FromSeconds(1));
         }
 
         public bool Connect(string login, string pass, string feed, string authEndpoint,
@@ -386,7 +390,7 @@ namespace DxFeedVendor
                 historySubscription.AddSymbol(candleSymbol);
                 // Blocks until the listener reports that the range is complete or the token is
                 // cancelled.
-                listener.Wait(token);
+                listener.WaitForResponse(token);
                 historySubscription.Clear();
                 historySubscription.Dispose();
                 candleListenersCache.Remove(candleSymbol.BaseSymbol);
@@ -437,8 +441,8 @@ namespace DxFeedVendor
 
             try
             {
-                var devUrl = "https://rosso.dxfeed.com/candledata";
-                var prodUrl = "https://valpolicella.dxfeed.com/candledata";
+                var devUrl = CandledataDevUrl;
+                var prodUrl = CandledataProdUrl;
                 // The host is picked from the address of the live connection, so
                 // IsDevelopmentConnection must be read while connected. When disconnected it is
                 // false and the other host is used.
@@ -455,7 +459,7 @@ namespace DxFeedVendor
             }
             catch (Exception e)
             {
-                Core.Instance.Loggers.Log(e, source: "dxFeed");
+                Core.Instance.Loggers.Log(e, connectionName: "dxFeed");
                 return null;
             }
         }
@@ -1037,7 +1041,7 @@ namespace DxFeedVendor
                                 break;
                             }
                             subscriber.UseOrderBookReconstructor = true;
-                            subscriber.OrderBookReconstructor.Push(order);
+                            subscriber.OrderBookReconstructor.OnOrder(order);
                             break;
                     }
                 }
@@ -1085,7 +1089,7 @@ namespace DxFeedVendor
                         if (isEthHandler && subscriber.IsExternalTradingHours || !isEthHandler && !subscriber.IsExternalTradingHours)
                         {
                             var isHistoryTick = !subscriber.IsRealTimeReceived;
-                            if (subscriber.TryUpdateDayBar(t))
+                            if (subscriber.Add(t))
                             {
                                 OnDayBar?.Invoke(subscriber.SymbolId, t, null, null, null, isHistoryTick);
                             }
@@ -1122,7 +1126,7 @@ namespace DxFeedVendor
                 if (f.Scope == Scope.Composite && cache.TryGetSubscriber(default, out var subscriber) ||
                     f.Scope == Scope.Regional && cache.TryGetSubscriber(f.ExchangeCode, out subscriber))
                 {
-                    if (subscriber.TryUpdateDayBar(f))
+                    if (subscriber.Add(f))
                     {
                         OnDayBar?.Invoke(subscriber.SymbolId, null, null, f, null, false);
                     }
@@ -1138,7 +1142,7 @@ namespace DxFeedVendor
                 // offered the update.
                 foreach (var subscriber in cache.Subscribers.Values)
                 {
-                    if (subscriber.TryUpdateDayBar(p))
+                    if (subscriber.Add(p))
                     {
                         OnDayBar?.Invoke(subscriber.SymbolId, null, null, null, p, false);
                     }

@@ -21,11 +21,11 @@ namespace DxFeedVendor
     using API.REST;
     using API.REST.Screener;
 
-    using DxFeedVendor.Utils;
+    using global::DxFeedVendor.Utils;
     using SessionsManagers;
     using SymbolsProvider;
 
-    using ScreenerExtensions = DxFeedVendor.Utils.Extensions;
+    using ScreenerExtensions = global::DxFeedVendor.Utils.Extensions;
     using System.IO;
     using System.Reflection;
     using System.Security.Cryptography.X509Certificates;
@@ -53,9 +53,12 @@ namespace DxFeedVendor
 
         #region Constructors
 
+        /// <summary>The instrument-profile service the symbols are read from.</summary>
+        internal static string IpfUrl = "https://tools.dxfeed.com/ipf";
+
         public DxFeedRealVendor()
         {
-            this.symbolsProvider = new DxFeedSymbolsProvider("https://tools.dxfeed.com/ipf", "<IPF_LOGIN>", "<IPF_PASSWORD>");
+            this.symbolsProvider = new DxFeedSymbolsProvider(IpfUrl, "<IPF_LOGIN>", "<IPF_PASSWORD>");
         }
 
         #endregion Constructors
@@ -226,7 +229,7 @@ namespace DxFeedVendor
                 // value selects the alternative mode.
                 this.UseVolumeAnalysisProfiles = volumeAnalysisSource == "Profiles (basic values)";
                 this.CandleClosePriceType = closePriceType == "Settlement price" ? DxFeedCandleClosePriceType.Settlement : DxFeedCandleClosePriceType.Last;
-                this.DomAggregationType = domAggregationString == "Full" ? DxFeedDomAggregation.Full : DxFeedDomAggregation.Aggregated;
+                this.DomAggregationType = domAggregationString == "Full" ? DxFeedDomAggregation.MarketByOrder : DxFeedDomAggregation.MarketByPrice;
                 return ConnectionResult.CreateSuccess();
             }
 
@@ -357,7 +360,7 @@ namespace DxFeedVendor
                 // a candle sitting on the boundary is not fetched twice.
                 foreach (var internalRange in new Interval<DateTime>(fromTime, toTime).Split(TimeSpan.FromDays(1), true))
                 {
-                    var response = this.client.GetCandleHistory(symbol: symbolType, fromTime: internalRange.From, toTime: internalRange.To.AddMilliseconds(-1), cancellationToken: requestParameters.CancellationToken);
+                    var response = this.client.GetCandleHistory(symbolType, internalRange.From, internalRange.To.AddMilliseconds(-1), requestParameters.CancellationToken);
 
                     if (response is { Count: > 0 })
                     {
@@ -519,7 +522,7 @@ namespace DxFeedVendor
 
             foreach (var internalRange in internalIntervals)
             {
-                var response = this.client.GetCandleHistory(symbol: symbolType, fromTime: internalRange.From, toTime: internalRange.To.AddMilliseconds(-1), cancellationToken: token);
+                var response = this.client.GetCandleHistory(symbolType, internalRange.From, internalRange.To.AddMilliseconds(-1), token);
 
                 if (response is { Count: > 0 })
                 {
@@ -808,7 +811,7 @@ namespace DxFeedVendor
             {
                 // If loading fails, the error is only logged and the connection continues with
                 // whatever symbols were already added, possibly none.
-                var elements = this.GetFutureContracts(symbols: symbols.ToArray(), cancellationToken: token, keepSingleRoots: false);
+                var elements = this.GetFutureContracts(symbols.ToArray(), false, token);
                 this.symbols.AddRange(elements);
             }
             catch (Exception exception)
@@ -835,7 +838,7 @@ namespace DxFeedVendor
             // The sessions manager is populated only when at least one symbol has trading hours.
             if (containers.Length != 0)
             {
-                this.sessionsManager.Populate(sessions: containers);
+                this.sessionsManager.Populate(scheduleIds: containers);
             }
         }
         #endregion Methods

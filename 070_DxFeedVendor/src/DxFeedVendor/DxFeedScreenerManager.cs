@@ -1,6 +1,6 @@
 namespace DxFeedVendor
 {
-    using DxFeedVendor.API.REST.Screener;
+    using global::DxFeedVendor.API.REST.Screener;
     using Newtonsoft.Json;
     using ScreenerDataModelsLibrary.Enums;
     using ScreenerDataModelsLibrary.Models.ScreenerOperands;
@@ -705,7 +705,7 @@ namespace DxFeedVendor
                         // written bare. For example, candleCount=5,candlePeriod="1m" gives Expr =
                         // name(candleCount=5,candlePeriod="1m"). Parameters the service does not
                         // declare for this operand are dropped.
-                        string formattedValue = dxFeedParameter.Type == DxFeedScreenerOperandParameterType.String
+                        string formattedValue = dxFeedParameter.Type == DxFeedScreenerValueType.String
                             ? $"\"{item.Value}\""
                             : $"{item.Value}";
                         values.Add(item.Value);

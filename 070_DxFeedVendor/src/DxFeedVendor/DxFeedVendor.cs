@@ -2,12 +2,10 @@ using System.Reflection;
 using System.Runtime.InteropServices;
 using DxFeedVendor;
 using DxFeedVendor.Common;
-using DxFeedVendor.Internal;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingEmulator.TradingSimulationWithExternalSorce;
 using DxFeedVendor.API;
-using DxFeedVendor.HistoryCollector;
 using com.dxfeed.api.data;
 namespace DxFeedVendor
 {
@@ -135,7 +133,7 @@ namespace DxFeedVendor
             // Fails early with a localized error when no network interface is up, before any
             // underlying vendor is created.
             if (!System.Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable())
-                return ConnectionResult.CreateFail(error: loc._(a.z.냎널(), null, a.z.냎냢()), settingsErrors: null);
+                return ConnectionResult.CreateFail(loc._(a.z.냎널(), null, a.z.냎냢()));
 
             // If this setting is missing or holds neither known value, _underlyingVendor keeps
             // whatever an earlier Connect assigned. If none was ever assigned, Connect returns
@@ -161,7 +159,7 @@ namespace DxFeedVendor
 
             // The handler is attached to the newly created instance. Messages from either
             // implementation are re-raised through this vendor's PushMessage.
-            if (_underlyingVendor is DxFeedVendorBase real)
+            if (_underlyingVendor is DxFeedCommonVendor real)
             {
                 real.NewMessage += PushMessage;
             }
@@ -254,8 +252,8 @@ namespace DxFeedVendor
 		
         public MessageSymbolInfo GetActiveFuturesContract(string root, CancellationToken token)
         {
-            // Returns null unless the selected vendor is a DxFeedFuturesVendor.
-            return (_underlyingVendor as DxFeedFuturesVendor)?.GetActiveFuturesContract(root, token);
+            // Returns null unless the selected vendor can look up active contracts (IDxFeedGetActiveContract).
+            return (_underlyingVendor as IDxFeedGetActiveContract)?.GetActiveFuturesContract(root, token);
         }
         public override HistoryMetadata GetHistoryMetadata(CancellationToken cancelationToken)
         {

@@ -10,7 +10,7 @@ public class IntervalGenerator
     private readonly ISessionsContainer sessionsContainer;
     private readonly TimeZone timeZone;
 
-    public Interval<DateTime> Current { get; private set; }
+    public Interval<DateTime> Current { get; protected set; }
 
     public IntervalGenerator(DateTime time, Period period, ISessionsContainer sessionsContainer, TimeZone timeZone)
     {
@@ -26,4 +26,7 @@ public class IntervalGenerator
         var utc = DateTime.SpecifyKind(time, DateTimeKind.Utc);
         this.Current = this.sessionsContainer?.GetSessionInterval(utc) ?? Interval<DateTime>.Empty;
     }
+
+    /// <summary>Moves to the range that follows the current one.</summary>
+    public virtual void MoveNext() => this.MoveUntil(this.Current.To.AddTicks(1));
 }

@@ -8,7 +8,7 @@ namespace App.Text
     /// starts at 11 because entry 0 covers bytes 0 to 10.
     /// </summary>
     [global::System.Runtime.InteropServices.StructLayout(global::System.Runtime.InteropServices.LayoutKind.Auto, CharSet = global::System.Runtime.InteropServices.CharSet.Auto)]
-    internal class StringTable
+    internal partial class StringTable
     {
         /// <summary>
         /// The stored bytes are encoded by position. The plain byte at index i was XORed with the

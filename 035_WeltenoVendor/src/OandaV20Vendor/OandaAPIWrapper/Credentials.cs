@@ -13,6 +13,12 @@ namespace OandaV20Vendor.OandaAPIWrapper
         public readonly string PingHost;
         public readonly string AccessToken;
 
+        // The environments' addresses; a setting may point them elsewhere (the tests: a local server).
+        internal static string PracticeStreamingUri = "https://stream-fxpractice.oanda.com";
+        internal static string PracticeRestUri = "https://api-fxpractice.oanda.com";
+        internal static string TradeStreamingUri = "https://stream-fxtrade.oanda.com";
+        internal static string TradeRestUri = "https://api-fxtrade.oanda.com";
+
         /// <summary>
         /// The token is stored as given, even when the constructor then throws.
         /// </summary>
@@ -22,13 +28,13 @@ namespace OandaV20Vendor.OandaAPIWrapper
             switch (environment)
             {
                 case EEnvironment.Practice:
-                    this.StreamingUri = "https://stream-fxpractice.oanda.com";
-                    this.RestUri = "https://api-fxpractice.oanda.com";
+                    this.StreamingUri = PracticeStreamingUri;
+                    this.RestUri = PracticeRestUri;
                     this.PingHost = "api-fxpractice.oanda.com";
                     break;
                 case EEnvironment.Trade:
-                    this.StreamingUri = "https://stream-fxtrade.oanda.com";
-                    this.RestUri = "https://api-fxtrade.oanda.com";
+                    this.StreamingUri = TradeStreamingUri;
+                    this.RestUri = TradeRestUri;
                     this.PingHost = "api-fxtrade.oanda.com";
                     break;
                 // Any value other than Practice or Trade throws, so no instance ever has unset

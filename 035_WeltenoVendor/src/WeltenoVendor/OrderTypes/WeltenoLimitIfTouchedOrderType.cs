@@ -27,7 +27,7 @@ namespace WeltenoVendor.OrderTypes
         /// Welteno settings are appended after the base settings; their SortIndex values of 10 to
         /// 70 decide the display order.
         /// </summary>
-        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
         {
             var result = base.GetOrderSettings(parameters, formatSettings);
             result.AddRange(OrderSettingForWeltenoTouchOrderTypes.GetOrderSettings());

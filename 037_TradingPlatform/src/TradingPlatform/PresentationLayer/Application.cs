@@ -484,7 +484,7 @@ namespace TradingPlatform.PresentationLayer
             // earlier run.
             if (!this.FirstTimeApplicationStarted)
             {
-                this.settingsManager.PrivacySettings.ProcessBackupHistoricalSymbolsCacheFolder(
+                this.settingsManager.FilesManager.CreateDailyBackup(
                     this.settingsManager.IsBackupHistoricalSymbolsCache);
             }
 

@@ -768,11 +768,11 @@ namespace TradingPlatform.PresentationLayer
         {
             // Settings are saved before the backup so the archive holds the current state.
             Application.Instance.Save();
-            Application.Instance.SettingsManager.FilesManager.Backup(e.FilePath, e.IsBackupHistoricalSymbolsCache);
+            _ = Application.Instance.SettingsManager.FilesManager.CreateBackupAsync(e.FilePath, e.IsBackupHistoricalSymbolsCache);
         }
         private void ProcessApplicationCommandRecoverSettings(ApplicationCommandRecoverSettings e)
         {
-            Application.Instance.SettingsManager.FilesManager.Recover(e.ArchivePath);
+            Application.Instance.SettingsManager.FilesManager.RestoreBackup(e.ArchivePath);
             // After a recovery the application closes without saving, so the restored files are
             // not overwritten by the settings in memory.
             Application.Instance.CloseWithoutSave = true;

@@ -16,7 +16,7 @@ namespace TradingPlatform.PresentationLayer
     /// <summary>
     /// Represents platform settings controller
     /// </summary>
-    public sealed class SettingsManager : ICustomizable, ICustomizableVisualGroups, ISettingsProvider, IDisposable
+    public sealed partial class SettingsManager : ICustomizable, ICustomizableVisualGroups, ISettingsProvider, IDisposable
     {
         internal ValueChangedHandler WorkspacesRenameFolder;
         #region Fields

@@ -4,17 +4,16 @@ using com.dxfeed.api.candle;
 using com.dxfeed.api;
 using com.dxfeed.api.events;
 using 냡;
-using 낙;
 
 namespace DxFeedVendor.API
 {
 	/// <summary>
-	/// Per-symbol state: the Level2Quote consumers attached to one candle symbol, plus the last
+	/// Per-symbol state: the subscription types (quote, trade, level 2, day bar) taken on one candle symbol, plus the last
 	/// trade, summary and profile seen for it.
 	/// </summary>
 	public class DxFeedSubscriber
 	{
-		private readonly HashSet<Level2Quote> DXFEED_SUBSCRIBERS;
+		private readonly HashSet<DxFeedSubscribeType> DXFEED_SUBSCRIBERS;
 
 		#region Properties
 		internal CandleSymbol Symbol { get; private set; }
@@ -23,7 +22,7 @@ namespace DxFeedVendor.API
 		internal IDxSummary LastSummary { get; private set; }
 		internal IDxProfile LastProfile { get; private set; }
 		/// <summary>
-		/// The subscription counts as live while at least one Level2Quote is registered. The set
+		/// The subscription counts as live while at least one subscription type is registered. The set
 		/// ignores duplicate adds.
 		/// </summary>
 		internal bool HasSubscription { get => DXFEED_SUBSCRIBERS.Count > 0; }
@@ -51,11 +50,11 @@ namespace DxFeedVendor.API
 
 		}
 
-		internal void Add(Level2Quote quote) => DXFEED_SUBSCRIBERS.Add(quote);
+		internal void AddSubscription(DxFeedSubscribeType type) => DXFEED_SUBSCRIBERS.Add(type);
 
-		internal void Remove(Level2Quote quote) => DXFEED_SUBSCRIBERS.Remove(quote);
+		internal void RemoveSubscription(DxFeedSubscribeType type) => DXFEED_SUBSCRIBERS.Remove(type);
 
-		internal bool Contains(Level2Quote quote) => DXFEED_SUBSCRIBERS.Contains(quote);
+		internal bool ContainsSubscription(DxFeedSubscribeType type) => DXFEED_SUBSCRIBERS.Contains(type);
 
 		/// <summary>
 		/// Stores the summary and returns true when it is the first one or a compared field

@@ -8,5 +8,5 @@ namespace DxFeedVendor.Common;
 class DxFeedStatusResponse
 {
 	[JsonProperty("status")]
-	public DxFeedResponseStatus Status { get; set; }
+	public DxFeedResponceStatus Status { get; set; }
 }

@@ -13,6 +13,7 @@ using System.Text.Json.Nodes;
 using System.Text.Json.Serialization;
 using System.Threading;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Integration;
 
 namespace DxFeedVendor.SessionsManagers;
@@ -30,7 +31,7 @@ class DxFeedSymbolSessionsManager : IDisposable
     /// </summary>
     internal IReadOnlyCollection<MessageSessionsContainer> Containers => containersCache.Values.ToArray();
 
-    private const string REQUEST_URI = "https://tools.dxfeed.com/schedule-view/per-calendar-day";
+    internal static string REQUEST_URI = "https://tools.dxfeed.com/schedule-view/per-calendar-day";
     private const string DATE_REQUEST_FORMAT = "yyyy-MM-dd";
     private const string TIMEZONE_REQUEST = "UTC";
 

@@ -1,6 +1,7 @@
 using com.dxfeed.api;
 using com.dxfeed.api.candle;
 using com.dxfeed.api.data;
+using Side = com.dxfeed.api.data.Side;
 using com.dxfeed.api.events;
 using com.dxfeed.ipf;
 using DxFeedVendor.API.Models;
@@ -220,7 +221,7 @@ namespace DxFeedVendor.Utils
             };
 
         /// <summary>
-        /// The first band whose CheckPrice accepts the price sets the rounding precision. With no
+        /// The first band whose CheckPrice accepts the price sets the rounding precision (a band without one rounds to 15 digits). With no
         /// symbol or no matching band, the price is returned unrounded.
         /// </summary>
         internal static double RoundToTicksize(this double price, MessageSymbol symbol)
@@ -235,7 +236,7 @@ namespace DxFeedVendor.Utils
             {
                 if (variableTick.CheckPrice(price))
                 {
-                    return Math.Round(price, variableTick.Precision);
+                    return Math.Round(price, variableTick.Precision ?? 15);
                 }
             }
 

@@ -8,7 +8,7 @@ namespace DxFeedVendor.VendorModel {
         DateTime Time { get; }
         double Price { get; }
         double Size { get; }
-        DxFeedVendor.Quotes.AggressorSide AggressorFlag { get; }
+        global::DxFeedVendor.Quotes.AggressorSide AggressorFlag { get; }
         /// <summary>
         /// This value is null when no open interest is reported with the trade.
         /// </summary>

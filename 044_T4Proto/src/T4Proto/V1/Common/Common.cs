@@ -13,6 +13,8 @@ namespace T4Proto.V1.Common {
   /// </summary>
   public enum AccountMode {
     [pbr::OriginalName("ACCOUNT_MODE_BY_MARKET")] ByMarket = 0,
+    // The zero value under the name AccountDetails.cs gives it (written against another generation of these enums).
+    [pbr::OriginalName("ACCOUNT_MODE_BY_MARKET", PreferredAlias = false)] Practice = 0,
     [pbr::OriginalName("ACCOUNT_MODE_BY_CONTRACT")] ByContract = 1,
     [pbr::OriginalName("ACCOUNT_MODE_BY_ACCOUNT")] ByAccount = 2,
     [pbr::OriginalName("ACCOUNT_MODE_BY_ACCOUNT_DAY")] ByAccountDay = 3,
@@ -171,6 +173,8 @@ namespace T4Proto.V1.Common {
   /// </summary>
   public enum AccountMarginType {
     [pbr::OriginalName("ACCOUNT_MARGIN_TYPE_SPEC")] Spec = 0,
+    // The zero value under the name AccountDetails.cs gives it.
+    [pbr::OriginalName("ACCOUNT_MARGIN_TYPE_SPEC", PreferredAlias = false)] UsePlatform = 0,
     [pbr::OriginalName("ACCOUNT_MARGIN_TYPE_HEDGE_OR_MEMBER")] HedgeOrMember = 1,
     [pbr::OriginalName("ACCOUNT_MARGIN_TYPE_FIRM_OR_ACCOUNT")] FirmOrAccount = 2,
   }

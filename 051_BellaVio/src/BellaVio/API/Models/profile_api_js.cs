@@ -34,7 +34,7 @@ namespace BellaVio.API.Models
             try
             {
                 var jObj = serializer.Deserialize<JContainer>(reader);
-                BellaVio.API.Contracts.StrategyEvent evt = null;
+                global::BellaVio.API.Contracts.StrategyEvent evt = null;
                 var path = jObj.SelectToken("PATH").ToObject<string[]>();
                 // PATH[1] selects the event type, e.g. PATH ["P1","Submission"] gives
                 // OrderStatusEvent with PropertyId "Submission". With fewer than two entries the
@@ -43,25 +43,25 @@ namespace BellaVio.API.Models
                 switch (type)
                 {
                     case "STRATEGY_INFO":
-                        evt = new BellaVio.API.Contracts.StrategyInfoEvent()
+                        evt = new global::BellaVio.API.Contracts.StrategyInfoEvent()
                         {
-                            StrategyInfo = jObj.SelectToken("VALUE")?.ToObject<BellaVio.API.Contracts.StrategyInfo>()
+                            StrategyInfo = jObj.SelectToken("VALUE")?.ToObject<global::BellaVio.API.Contracts.StrategyInfo>()
                         };
                         break;
                     case "Submission":
-                        evt = new BellaVio.API.Contracts.OrderStatusEvent()
+                        evt = new global::BellaVio.API.Contracts.OrderStatusEvent()
                         {
                             OrderStatus = jObj.SelectToken("VALUE")?.ToObject<ValratecOrderStatus>()
                         };
                         break;
                     case "VirtualSubmission":
-                        evt = new BellaVio.API.Contracts.SubmitInfoEvent()
+                        evt = new global::BellaVio.API.Contracts.SubmitInfoEvent()
                         {
-                            SubmitInfo = jObj.SelectToken("VALUE")?.ToObject<BellaVio.API.Contracts.SubmitInfo>()
+                            SubmitInfo = jObj.SelectToken("VALUE")?.ToObject<global::BellaVio.API.Contracts.SubmitInfo>()
                         };
                         break;
                     default:
-                        evt = new BellaVio.API.Contracts.StrategyEvent();
+                        evt = new global::BellaVio.API.Contracts.StrategyEvent();
                         break;
                 }
                 JToken tokenEvt = jObj.SelectToken("EVT_ID");

@@ -177,13 +177,13 @@ namespace LMAXVendor
             dict.SetBool(SessionSettings.RESET_ON_LOGON, true);
             dict.SetBool(SessionSettings.PERSIST_MESSAGES, true);
             dict.SetBool(SessionSettings.REFRESH_ON_LOGON, true);
-            dict.SetBool(SessionSettings.CHECKCOMPID, false);
+            dict.SetBool("CheckCompID", false);
             dict.SetBool(SessionSettings.CHECK_LATENCY, true);
-            dict.SetBool(SessionSettings.ENFORCE_COMIDS, false);
+            dict.SetBool("EnforceCompID", false);
             // Sequence and message validation are off, so gaps and unexpected fields do not reject
             // or drop incoming messages.
-            dict.SetBool(SessionSettings.VALIDATE_SEQUENCE_NUMBERS, false);
-            dict.SetBool(SessionSettings.VALIDATE_INCOMING_MESSAGE, false);
+            dict.SetBool("ValidateSequenceNumbers", false);
+            dict.SetBool("ValidateIncomingMessage", false);
             dict.SetBool(SessionSettings.ALLOW_UNKNOWN_MSG_FIELDS, false);
             dict.SetBool(SessionSettings.VALIDATE_FIELDS_HAVE_VALUES, false);
             dict.SetBool(SessionSettings.VALIDATE_USER_DEFINED_FIELDS, false);
@@ -194,13 +194,13 @@ namespace LMAXVendor
 
             // Логгирование
             dict.SetBool(SessionSettings.USE_LOCAL_TIME, true);
-            dict.SetString(SessionSettings.SEND_LOGON_USINGUTC_FORMAT, "N");
+            dict.SetString("SendLogonUsingUTCFormat", "N");
             dict.SetString(SessionSettings.TIME_ZONE, "CST6CDT");
             dict.SetBool(SessionSettings.RESET_ON_DISCONNECT, false);
             dict.SetString(SessionSettings.BEGINSTRING, Values.BeginString_FIX44);
 
             // Таймзона
-            dict.SetBool(SessionSettings.MILLISECONDS_IN_TIMESTAMP, false);
+            dict.SetBool("MillisecondsInTimeStamp", false);
 
             // The certificate file must sit next to the running assembly; with validation on, a
             // missing file stops the handshake.
@@ -243,7 +243,7 @@ namespace LMAXVendor
                 this,
                 storeFactory,
                 _settings,
-                null,
+                (QuickFix.Logger.ILogFactory)null,
                 new MessageFactory());
 
             _initiator.Start();

@@ -21,7 +21,7 @@ using Instrument = Com.Lmax.Api.OrderBook.Instrument;
 
 namespace Com.Lmax.Api
 {
-	public class LmaxClient
+	public partial class LmaxClient
 	{
 		/// <summary>
 		/// Id компоненты в котором указан тип инструмента (валюта)
@@ -36,12 +36,12 @@ namespace Com.Lmax.Api
 		/// <summary>
 		/// Демо сервер
 		/// </summary>
-		private const string LMAX_DEMO_URL = "https://web-order.london-demo.lmax.com/";
+		internal static string LMAX_DEMO_URL = "https://web-order.london-demo.lmax.com/";
 
 		/// <summary>
 		/// Основной сервер
 		/// </summary>
-		private const string LMAX_URL = "https://api.lmaxtrader.com";
+		internal static string LMAX_URL = "https://api.lmaxtrader.com";
 		/// <summary>
 		/// Таймаут для подключения
 		/// </summary>

@@ -15,7 +15,7 @@ namespace Com.Lmax.Api
         public bool LoadingFinish;
 
         //внутренний 
-        internal CancellationToken token;
+        internal CancellationToken _cancellationToken;
 
         private Interval<DateTime> interval;
 

@@ -7,6 +7,7 @@ using ProtoBuf;
 using AlvoTo.Modules.ServerStream;
 using AlvoTo.Modules.ServerStream.PacketSeparators;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.RTD.Internal;
 using TradingPlatform.RTD.Protocol;
 
 namespace TradingPlatform.RTD.Server;
@@ -32,7 +33,7 @@ internal sealed class ExcelConnection : IDisposable
 
 	private ConcurrentDictionary<string, IRTDTableDataProvider> dataProviders;
 
-	private readonly ConcurrentDictionary<string, TableDataSubscription> tableSubscriptions;
+	private readonly ConcurrentDictionary<string, TableSubscription> tableSubscriptions;
 
 	public event Action<ExcelConnection> Disconnected;
 
@@ -51,7 +52,7 @@ internal sealed class ExcelConnection : IDisposable
 	public ExcelConnection(IStream stream, ConcurrentDictionary<string, IRTDTableDataProvider> dataProviders)
 	{
 		topics = new ConcurrentDictionary<int, RtdTopic>();
-		tableSubscriptions = new ConcurrentDictionary<string, TableDataSubscription>();
+		tableSubscriptions = new ConcurrentDictionary<string, TableSubscription>();
 		topicsByConnection = new ConcurrentDictionary<string, Dictionary<int, TopicConnectInfo>>();
 		Core.Instance.Connections.ConnectionStateChanged += OnConnectionStateChanged;
 		incomingBuffer = new RtdMessageBuffer(ProcessIncomingMessage);
@@ -80,7 +81,7 @@ internal sealed class ExcelConnection : IDisposable
 			item.Dispose();
 		}
 		topics.Clear();
-		foreach (TableDataSubscription item2 in tableSubscriptions.Values)
+		foreach (TableSubscription item2 in tableSubscriptions.Values)
 		{
 			item2.Dispose();
 		}
@@ -119,11 +120,11 @@ internal sealed class ExcelConnection : IDisposable
 					topic.Dispose();
 				}
 				topics[connectMsg.TopicId] = topic = RtdTopic.Create(connectMsg, EnqueueOutgoing, dataProviders);
-				if (topic is TableTopic tableTopic)
+				if (topic is TableCellTopic tableTopic)
 				{
 					if (!tableSubscriptions.TryGetValue(tableTopic.DataProviderId, out var subscription))
 					{
-						subscription = new TableDataSubscription(dataProviders[tableTopic.DataProviderId]);
+						subscription = new TableSubscription(dataProviders[tableTopic.DataProviderId]);
 					}
 					tableSubscriptions[tableTopic.DataProviderId] = subscription;
 					subscription.AddCell(connectMsg.TopicId, tableTopic);
@@ -155,7 +156,7 @@ internal sealed class ExcelConnection : IDisposable
 			{
 				return;
 			}
-			if (topic is TableTopic tableTopic && tableSubscriptions.TryGetValue(tableTopic.DataProviderId, out var subscription))
+			if (topic is TableCellTopic tableTopic && tableSubscriptions.TryGetValue(tableTopic.DataProviderId, out var subscription))
 			{
 				subscription.RemoveCell(disconnectMsg.TopicId);
 				if (subscription.CellsCount == 0)

@@ -1,5 +1,6 @@
 using System.Text;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 
 namespace DxFeedVendor.API.Models
 {

@@ -79,7 +79,7 @@ public class DxFeedCandlePriceLevel : IDxFeedTrade
 					return DxFeedAggressorFlag.Sell;
 				if (AskVolume.HasValue && !double.IsNaN(AskVolume.Value))
 					return DxFeedAggressorFlag.Buy;
-				return DxFeedAggressorFlag.NotSet;
+				return DxFeedAggressorFlag.Unknown;
 			}
 		}
         /// <summary>

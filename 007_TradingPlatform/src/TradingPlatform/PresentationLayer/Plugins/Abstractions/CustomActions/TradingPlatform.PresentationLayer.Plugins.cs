@@ -129,6 +129,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.M
         Remove = 2,
         None,
         Restart,
+        Delete = Remove,
     }
     /// <summary>
     /// Active is 0, so an unset status reads as Active.
@@ -145,6 +146,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.M
         Stopped,
         Unblock,
         Undefined,
+        Executed = Fired,
     }
     public enum AlertMonitorType
     {

@@ -1,0 +1,172 @@
+// The vendor's main partial (absent from the repository; written from what the other partials use): the state
+// fields, GetVendorMetaData, Connect and Disconnect. The setting names are this build's own (the part's are in a
+// missing Language table). "Server URL" points the REST client and the market stream at another server; empty, the
+// brokerage's own hosts (sandbox or live by the "Connection" choice).
+using System.Collections.Concurrent;
+using System.Net.Http;
+using System.Net.Http.Headers;
+using System.Text.RegularExpressions;
+using ElraZo.RestApi;
+using ElraZo.RestApi.Models.Streaming;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using Position = ElraZo.RestApi.Models.Account.Position.Position;
+
+namespace ElraZo
+{
+    public sealed partial class ElraZo
+    {
+        public const string VENDOR_NAME = "ElraZo";
+        public const string CONNECTION = "Connection";
+        public const string CONNECTION_DEMO = "Sandbox";
+        public const string CONNECTION_REAL = "Live";
+        public const string API_TOKEN = "API token";
+        public const string SERVER_URL = "Server URL";
+
+        internal const string SANDBOX_HOST = "https://sandbox.norbefen.com/";
+        internal const string LIVE_HOST = "https://api.norbefen.com/";
+        internal const string LIVE_STREAM_HOST = "wss://ws.norbefen.com/";
+        internal const string MARKET_EVENTS_PATH = "v1/markets/events";
+
+        /// <summary>The REST client; its BaseAddress is the server's root.</summary>
+        private HttpClient 냊낮;
+
+        /// <summary>The name ElraZo.3/.10 give the REST client.</summary>
+        private HttpClient _httpClient => 냊낮;
+
+        private bool _isSandbox;
+
+        /// <summary>The market streaming session (renewed by UpdateStreamingSubscriptions after five minutes).</summary>
+        private CreateStreamingSessionResponse 냊낞;
+
+        /// <summary>An option symbol: root, expiration (yyMMdd), C/P and the strike in thousandths.</summary>
+        private static readonly Regex 냊냅 = new(@"^(?<underlier>[A-Z.]{1,6})(?<expiration>\d{6})(?<type>[CP])(?<strike>\d{8})$", RegexOptions.Compiled);
+
+        /// <summary>Real-time quotes (a live account) rather than delayed ones (the sandbox).</summary>
+        private bool 냛낭;
+
+        /// <summary>The session filter of time-and-sales requests, which also chooses how far back intraday data goes.</summary>
+        private string 냛넌;
+
+        /// <summary>The exchange's time zone (time-and-sales requests are in exchange time).</summary>
+        private readonly TimeZoneInfo 냛낷 = TimeZoneInfo.FindSystemTimeZoneById("America/New_York");
+
+        /// <summary>Ids of the option symbols the vendor has described.</summary>
+        private readonly HashSet<string> 냛납 = new();
+
+        /// <summary>The latest quote per symbol.</summary>
+        private readonly ConcurrentDictionary<string, Quote> 냛냂 = new();
+
+        /// <summary>The account numbers of the profile.</summary>
+        private readonly HashSet<string> 냛냶 = new();
+
+        /// <summary>Open positions by id and by symbol.</summary>
+        private readonly ConcurrentDictionary<int, Position> 냛낤 = new();
+        private readonly ConcurrentDictionary<string, Position> 냛냭 = new();
+
+        /// <summary>Subscriptions: quotes, depth, trades (all under the lock of 냛냎).</summary>
+        private readonly HashSet<string> 냛냎 = new();
+        private readonly HashSet<string> 냛낣 = new();
+        private readonly HashSet<string> 냛낰 = new();
+
+        /// <summary>Set when the subscriptions change.</summary>
+        private readonly ManualResetEventSlim 냛냯 = new(false);
+
+        /// <summary>The market stream socket (live connections).</summary>
+        private WebSocket4Net.WebSocket 냛낿;
+
+        private CancellationTokenSource cancellation;
+
+        /// <summary>The vendor lists no fixed symbols: each is looked up by id (GetNonFixedSymbol).</summary>
+        public override bool AllowNonFixedList => true;
+
+        public static VendorMetaData GetVendorMetaData() => new()
+        {
+            VendorName = VENDOR_NAME,
+            GetDefaultConnections = () => new List<ConnectionInfo>
+            {
+                CreateDefaultConnectionInfo(typeof(ElraZo).Assembly, VENDOR_NAME, VENDOR_NAME, string.Empty)
+            },
+            GetConnectionParameters = () => new List<SettingItem>
+            {
+                new SettingItemRadioLocalized(CONNECTION, new SelectItem(CONNECTION_DEMO, CONNECTION_DEMO),
+                    new List<SelectItem> { new(CONNECTION_DEMO, CONNECTION_DEMO), new(CONNECTION_REAL, CONNECTION_REAL) }, 10),
+                new SettingItemPassword(API_TOKEN, new PasswordHolder(string.Empty), 20),
+                new SettingItemString(SERVER_URL, string.Empty, 30)
+            }
+        };
+
+        public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
+        {
+            var settings = connectRequestParameters.ConnectionSettings;
+            _isSandbox = settings.GetValueOrDefault(CONNECTION_DEMO, CONNECTION) != CONNECTION_REAL;
+            var token = settings.GetValueOrDefault<PasswordHolder>(null, API_TOKEN)?.Password ?? string.Empty;
+            var serverUrl = settings.GetValueOrDefault(string.Empty, SERVER_URL);
+
+            냊낮 = new HttpClient { BaseAddress = new Uri(string.IsNullOrEmpty(serverUrl) ? (_isSandbox ? SANDBOX_HOST : LIVE_HOST) : serverUrl) };
+            냊낮.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
+            냊낮.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+
+            // The sandbox's quotes are delayed and its intraday history shorter.
+            냛낭 = !_isSandbox;
+            냛넌 = _isSandbox ? a.r.낷() : a.r.넂();
+
+            try
+            {
+                // The token is checked by reading the user's profile.
+                RestClient.GetProfile(냊낮, connectRequestParameters.CancellationToken);
+            }
+            catch (Exception e)
+            {
+                Core.Instance.Loggers.Log(e);
+                return ConnectionResult.CreateFail(e.InnerException?.Message ?? e.Message);
+            }
+
+            cancellation = new CancellationTokenSource();
+            var ct = cancellation.Token;
+            Task.Run(() => PollQuotes(ct), ct);
+            Task.Run(() => PollAccounts(ct), ct);
+
+            if (!_isSandbox)
+            {
+                // Live connections also stream: a market session and its socket; UpdateStreamingSubscriptions sends
+                // the subscribed symbols on it.
+                try
+                {
+                    냊낞 = RestClient.CreateStreamingSession(냊낮, connectRequestParameters.CancellationToken);
+                    var streamUri = string.IsNullOrEmpty(serverUrl)
+                        ? new Uri(new Uri(LIVE_STREAM_HOST), MARKET_EVENTS_PATH)
+                        : new Uri(new UriBuilder(serverUrl) { Scheme = serverUrl.StartsWith("https") ? "wss" : "ws", Path = MARKET_EVENTS_PATH }.Uri.ToString());
+                    냛낿 = new WebSocket4Net.WebSocket(streamUri.ToString());
+                    냛낿.Error += (_, e) => Core.Instance.Loggers.Log(e.Exception);
+                    냛낿.Opened += (_, _) => 냛냯.Set();
+                    냛낿.Open();
+                    Task.Run(() =>
+                    {
+                        try { UpdateStreamingSubscriptions(ct); }
+                        catch (OperationCanceledException) { }
+                    }, ct);
+                }
+                catch (Exception e)
+                {
+                    Core.Instance.Loggers.Log(e);
+                    Disconnect();
+                    return ConnectionResult.CreateFail(e.InnerException?.Message ?? e.Message);
+                }
+            }
+
+            return ConnectionResult.CreateSuccess();
+        }
+
+        public override void Disconnect()
+        {
+            cancellation?.Cancel();
+            cancellation = null;
+            try { 냛낿?.Close(); } catch { }
+            냛낿 = null;
+            냊낮?.Dispose();
+            냊낮 = null;
+            base.Disconnect();
+        }
+    }
+}

@@ -1,0 +1,118 @@
+// The 냎 types the signed client 냎냃 (src/_/__.nst.cs) and the facade DeribitVendor name and the repository lacks,
+// written from those callers.
+using System.Runtime.Serialization;
+using DeribitVendor;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Converters;
+using TradingPlatform.VendorAPI.Deribit;
+
+namespace 냎
+{
+    /// <summary>The inner vendor the facade builds over the signed client: the part's market-data vendor.</summary>
+    internal class 냎냦 : DeribitMarketDataVendor
+    {
+        public 냎냦(냎냃 client) : base(client)
+        {
+        }
+    }
+
+    /// <summary>A pending request with the method it asked.</summary>
+    internal class 냎넄<T> : DeribitVendor.ResponseWaiter<T>
+    {
+        public 냎넄(long requestId) : base(requestId)
+        {
+        }
+    }
+
+    /// <summary>A typed reply of the signed client.</summary>
+    internal class 냎넇<T> : DeribitResult<T>
+    {
+    }
+
+    /// <summary>One page of a paged history reply.</summary>
+    internal class 냎냴<T>
+    {
+        [JsonProperty("data")]
+        public T[] Data { get; set; } = Array.Empty<T>();
+
+        [JsonProperty("count")]
+        public int Count { get; set; }
+    }
+
+    /// <summary>HMAC signing of the login: the secret is turned into hex key text once, then signs each login.</summary>
+    internal static class 냎냡
+    {
+        internal static string 낒(string secret) => SignatureHelper.ToHexString(secret ?? string.Empty);
+
+        internal static string 낿(string hexKey, string data) => SignatureHelper.Sign(hexKey, data);
+    }
+
+    // Replies of the trading and report requests of 냎냃; the trading layer that reads them is not in the build.
+    internal class 냎냔
+    {
+    }
+
+    internal class 냎냚
+    {
+    }
+
+    internal class 냎넁
+    {
+    }
+
+    internal class 냎낚
+    {
+    }
+
+    internal class 냎낲
+    {
+    }
+
+    internal class 냎낾
+    {
+    }
+
+    [JsonConverter(typeof(StringEnumConverter))]
+    internal enum 냎낻
+    {
+        [EnumMember(Value = "buy")] Buy,
+        [EnumMember(Value = "sell")] Sell,
+    }
+
+    [JsonConverter(typeof(StringEnumConverter))]
+    internal enum 냎냱
+    {
+        [EnumMember(Value = "limit")] Limit,
+        [EnumMember(Value = "market")] Market,
+        [EnumMember(Value = "stop_limit")] StopLimit,
+        [EnumMember(Value = "stop_market")] StopMarket,
+    }
+
+    [JsonConverter(typeof(StringEnumConverter))]
+    internal enum 냎낔
+    {
+        [EnumMember(Value = "good_til_cancelled")] GoodTillCancelled,
+        [EnumMember(Value = "fill_or_kill")] FillOrKill,
+        [EnumMember(Value = "immediate_or_cancel")] ImmediateOrCancel,
+    }
+
+    [JsonConverter(typeof(StringEnumConverter))]
+    internal enum 냎냠
+    {
+        [EnumMember(Value = "index_price")] IndexPrice,
+        [EnumMember(Value = "mark_price")] MarkPrice,
+        [EnumMember(Value = "last_price")] LastPrice,
+    }
+}
+
+namespace TradingPlatform.VendorAPI.Deribit
+{
+    /// <summary>The currencies constants.cs names (DeribitConsts.SupportedCurrencies).</summary>
+    [JsonConverter(typeof(StringEnumConverter))]
+    internal enum DeribitCurrency
+    {
+        [EnumMember(Value = "BTC")] BTC,
+        [EnumMember(Value = "ETH")] ETH,
+        [EnumMember(Value = "USDC")] USDC,
+    }
+}

@@ -1,0 +1,144 @@
+// The base socket client of the signed client 냎냃: the part's DeribitWebSocketApi under the names 냎냃 overrides and
+// calls, plus the market-data members DeribitMarketDataVendor calls on it (handlers, order book, last, chart data).
+using DeribitVendor;
+using Newtonsoft.Json.Linq;
+using TradingPlatform.VendorAPI.Deribit;
+
+namespace 냎
+{
+    internal class 냎냣 : DeribitWebSocketApi
+    {
+        private Action<DeribitOrderBook> orderBook;
+        private Action<DeribitErrorResponse> errors;
+
+        public 냎냣(string address) : base(address)
+        {
+            this.Heartbeat += response =>
+            {
+                if (response.Error != null)
+                    this.errors?.Invoke(new DeribitErrorResponse { Error = response.Error });
+            };
+        }
+
+        /// <summary>The socket, under the name the signed client sends through.</summary>
+        protected DeribitWebSocket 냟냕 => this.socket;
+
+        internal override bool Connect(CancellationToken token, out DeribitError error) => this.낿(token, out error);
+
+        internal virtual bool 낿(CancellationToken token, out DeribitError error) => base.Connect(token, out error);
+
+        internal override void Disconnect() => this.낿();
+
+        internal virtual void 낿() => base.Disconnect();
+
+        protected override void ProcessChannelData(string resultType, JToken data) => this.낿(resultType, data);
+
+        protected virtual void 낿(string channel, JToken token)
+        {
+            if (channel.StartsWith(Channels.Book + "."))
+            {
+                this.orderBook?.Invoke(token.ToObject<DeribitOrderBook>());
+                return;
+            }
+
+            base.ProcessChannelData(channel, token);
+        }
+
+        protected override void ParseResponse(DeribitResponseWaiter<DeribitResponse> response, JContainer result) => this.낿(response, result);
+
+        protected virtual void 낿(냎넄<DeribitResponse> message, JContainer data)
+        {
+            if (message.Method == PublicDataSubKeys.endpoint_get_tradingview_chart_data)
+            {
+                message.Response = data.ToObject<DeribitResult<DeribitChartResult>>();
+                return;
+            }
+
+            if (message is DeribitResponseWaiter<DeribitResponse> waiter)
+                base.ParseResponse(waiter, data);
+        }
+
+        protected override void OnRequestSent(DeribitRequest request) => this.낿(request);
+
+        protected virtual void 낿(DeribitRequest request) => base.OnRequestSent(request);
+
+        protected DeribitResult<T> 낿<T>(DeribitRequest request, CancellationToken token, out DeribitError error) where T : class =>
+            this.SendRequest<T>(request, token, out error);
+
+        protected DeribitResponse 낿(DeribitRequest request, CancellationToken token, out DeribitError error) =>
+            this.SendRequest(request, token, out error);
+
+        internal DeribitChartResult GetChartData(string symbol, string resolution, long start, long end, CancellationToken token, out DeribitError error)
+        {
+            var request = new DeribitRequest
+            {
+                Method = PublicDataSubKeys.endpoint_get_tradingview_chart_data,
+                Params = new Dictionary<string, object>
+                {
+                    [a.j.냪()] = symbol,
+                    [a.j.냟()] = start,
+                    [a.j.넑()] = end,
+                    [a.j.낲()] = resolution
+                }
+            };
+
+            return this.SendRequest<DeribitChartResult>(request, token, out error)?.Result;
+        }
+
+        internal void SubscribeOrderBook(string symbol, CancellationToken token) => this.SendBookSubscription(a.j.낢(), symbol);
+
+        internal void UnsubscribeOrderBook(string symbol, CancellationToken token) => this.SendBookSubscription(a.j.낶(), symbol);
+
+        private void SendBookSubscription(string method, string symbol)
+        {
+            this.socket.Send(new DeribitRequest
+            {
+                Method = method,
+                Params = new Dictionary<string, object>
+                {
+                    [a.j.냜()] = new List<object> { JRpcMethods.api_private_method_ticker_dtm.Replace("{instrument_name}", symbol) }
+                }
+            });
+        }
+
+        internal void SubscribeLast(string symbol, CancellationToken token) => this.SubscribeTrades(symbol, token);
+
+        internal void UnsubscribeLast(string symbol, CancellationToken token) => this.UnsubscribeTrades(symbol, token);
+
+        /// <summary>A synthetic underlier's last price comes from the ticker of one of its strikes.</summary>
+        internal void SubscribeLast(string symbol, string strike, CancellationToken token) => this.SubscribeTicker(symbol, strike, token);
+
+        internal void UnsubscribeLast(string symbol, string strike, CancellationToken token) => this.UnsubscribeTicker(symbol, strike, token);
+
+        internal void AddHandler(Action<DeribitTrade> handler) => this.Trades += handler;
+
+        internal void RemoveHandler(Action<DeribitTrade> handler) => this.Trades -= handler;
+
+        internal void AddHandler(Action<DeribitQuote> handler) => this.Quotes += handler;
+
+        internal void RemoveHandler(Action<DeribitQuote> handler) => this.Quotes -= handler;
+
+        internal void AddHandler(Action<DeribitOrderBook> handler) => this.orderBook += handler;
+
+        internal void RemoveHandler(Action<DeribitOrderBook> handler) => this.orderBook -= handler;
+
+        internal void AddHandler(DeribitTickerCalcIvHandler handler) => this.InstTickerCalcIv += handler;
+
+        internal void RemoveHandler(DeribitTickerCalcIvHandler handler) => this.InstTickerCalcIv -= handler;
+
+        internal void AddHandler(DeribitIndexPriceChangedHandler handler) => this.IndexPriceChanged += handler;
+
+        internal void RemoveHandler(DeribitIndexPriceChangedHandler handler) => this.IndexPriceChanged -= handler;
+
+        internal void AddHandler(Action<DeribitErrorResponse> handler) => this.errors += handler;
+
+        internal void RemoveHandler(Action<DeribitErrorResponse> handler) => this.errors -= handler;
+    }
+
+    internal partial class 냎냃
+    {
+        /// <summary>The vendor's name for the trades request of the signed client.</summary>
+        internal DeribitTradesResult GetTradesHistory(string symbol, long start, long end, int count, bool includeOld, DeribitSorting sorting, CancellationToken token, out DeribitError error) =>
+            this.낿(token, symbol, start, end, count, includeOld, sorting, out error);
+    }
+}

@@ -1,0 +1,52 @@
+// The Renko brick builders' base under the names its two subclasses (HistoryProcessorRenkoHL, HistoryProcessorRenkoHeikinAshi)
+// use: it is the builder base 냭.냭낳 (src/_/HistoryProcessorRenkoImpl.cs), whose members carry obfuscated names. Each name
+// is joined to the 냭낳 member of the same signature and role; nothing is computed here.
+using TradingPlatform.BusinessLayer;
+
+namespace HistoryProcessorRenko;
+
+internal abstract class HistoryProcessorRenkoBase : 냭.냭낳
+{
+    protected HistoryProcessorRenkoBase(bool useBothWicks) : base(useBothWicks) { }
+
+    public abstract IList<IHistoryItem> ProcessHistory(IList<IHistoryItem> history, int historyPeriod);
+    public sealed override IList<IHistoryItem> 낿(IList<IHistoryItem> history, int progressPercent) => ProcessHistory(history, progressPercent);
+    protected abstract IList<IHistoryItem> BuildHistory();
+    protected sealed override IList<IHistoryItem> 낿() => BuildHistory();
+    protected abstract void CalculateBarPrices(out double open, out double high, out double low, out double close, Trend forceTrend);
+    protected sealed override void 낿(out double open, out double high, out double low, out double close, Trend trend) => CalculateBarPrices(out open, out high, out low, out close, trend);
+    public virtual IList<IHistoryItem> ProcessHistory(HistoryEventArgs e) => base.낿(e);
+    public sealed override IList<IHistoryItem> 낿(HistoryEventArgs args) => ProcessHistory(args);
+    public abstract IHistoryItem HandleUpdatedHistoryItem(IHistoryItem updatedBar);
+    public sealed override IHistoryItem 낿(IHistoryItem historyItem) => HandleUpdatedHistoryItem(historyItem);
+
+    // Repaints the current brick from an item (the subclasses call it with the last history item).
+    protected void CalculateBarPrices(IHistoryItem item) => HandleUpdatedHistoryItem(item);
+    // Starts the current brick at a price.
+    protected void CalculateBarPrices(double open, double volume, double quoteAssetVolume, long ticksLeft, double openInterest, double fundingRate) => 낿(open, volume, quoteAssetVolume, ticksLeft, openInterest, fundingRate);
+    protected void GetOHLCFromItem(IHistoryItem item, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate) => 낿(item, out price, out volume, out quoteAssetVolume, out openInterest, out fundingRate);
+    // Whether the item is complete (a finished bar), the 냭낳 check the last item of a history passes before it is used.
+    protected bool IsSessionStarted(IHistoryItem item) => 낒(item);
+    protected void SetCurrentBar(IList<IHistoryItem> items, bool replaceFirst) => 낿(items, replaceFirst);
+    // Resets the tracked extremes of the current brick once bricks closed.
+    protected void FillBaseItem() => 낒();
+    protected void CalculateBar(IList<IHistoryItem> items, Trend trend) => 낿(items, trend);
+    protected void CalculateBar(IList<IHistoryItem> items, double volume, double quoteAssetVolume) => 낿(items, volume, quoteAssetVolume);
+    protected void CalculateBar(IList<IHistoryItem> items) => 낿(items);
+    protected double BrickSizeValue(Trend trend) => 낿(trend);
+
+    protected IHistoryItem BaseItem { get => 낞냊; set => 낞냊 = value; }
+    protected HistoryItemBar _baseItemBar => 낞냷;
+    protected bool _isFirstBar { get => 낞냲; set => 낞냲 = value; }
+    protected Symbol BrickSize => 낞낱;
+    protected int BrickCountValue => 낞낝;
+    // The aggregation's ShowWicks: session and current-brick extremes are tracked for the wicks.
+    protected bool HighLowVisibility => 낞낪;
+    // Tick periods: items are single prices of the history type and bring their volume.
+    protected bool ShowWicks => 낞냽;
+    protected HistoryType OriginalHistoryType => 낞냓;
+    protected double SessionHigh { get => 낞널; set => 낞널 = value; }
+    protected double SessionLow { get => 낞냢; set => 낞냢 = value; }
+    protected double CurrentBarRealHigh { get => 낞냙; set => 낞냙 = value; }
+    protected double CurrentBarRealLow { get => 낞넅; set => 낞넅 = value; }
+}

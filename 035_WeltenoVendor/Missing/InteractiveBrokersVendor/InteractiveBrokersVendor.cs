@@ -1,0 +1,262 @@
+// The vendor proper that SmartOnlyInteractiveBrokersVendor derives from; no file of the repository holds it. Written
+// from its callers (SmartOnlyInteractiveBrokersVendor and IBClient): metadata and settings (host, port), Connect over
+// IBClient, accounts, symbols from contract details (cached), level-1 quotes and daily history bars.
+using System.Collections.Concurrent;
+using System.Globalization;
+using IBApi;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using Contract = IBApi.Contract;
+
+namespace InteractiveBrokersVendor;
+
+internal class InteractiveBrokersVendor : Vendor
+{
+    private const string VENDOR_NAME = "Interactive Brokers";
+    internal const string HOST_SETTING = "Host";
+    internal const string PORT_SETTING = "Port";
+    protected const string SMART_EXCHANGE = "SMART";
+    private static readonly TimeSpan RequestTimeout = TimeSpan.FromSeconds(10);
+
+    private protected readonly ConcurrentDictionary<string, Contract> contractsCache = new();
+    private protected readonly ConcurrentDictionary<string, PnL> positionsPnlInfo = new();
+    private protected readonly ConcurrentDictionary<string, int> pnlRequestsIds = new();
+    private protected readonly ConcurrentDictionary<int, string> positionsIdsForPnl = new();
+    private protected int requestId;
+    private protected IBClient client;
+
+    private readonly ConcurrentDictionary<int, IBContractRequestWaiter> contractRequests = new();
+    private readonly ConcurrentDictionary<int, string> marketDataRequests = new();
+    private readonly ConcurrentDictionary<int, (List<IHistoryItem> items, ManualResetEventSlim done)> historyRequests = new();
+    private readonly ConcurrentDictionary<int, (double bid, double bidSize, double ask, double askSize)> lastQuotes = new();
+    private string[] accounts = Array.Empty<string>();
+
+    public static VendorMetaData GetVendorMetaData() => new VendorMetaData
+    {
+        VendorName = VENDOR_NAME,
+        GetDefaultConnections = () => new List<ConnectionInfo>
+        {
+            Vendor.CreateDefaultConnectionInfo(typeof(InteractiveBrokersVendor).Assembly, VENDOR_NAME, VENDOR_NAME, "interactivebrokers.svg",
+                VENDOR_NAME, true, ConnectionState.Disconnected, null, new List<ConnectionInfoLink>())
+        },
+        GetConnectionParameters = () => new List<SettingItem>
+        {
+            new SettingItemString(HOST_SETTING, "127.0.0.1"),
+            new SettingItemInteger(PORT_SETTING, (int)IBConnectionPortType.IBGateway)
+        }
+    };
+
+    public override bool AllowNonFixedList => true;
+
+    public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
+    {
+        var settings = connectRequestParameters.ConnectionSettings;
+        string host = settings?.GetItemByPath(HOST_SETTING)?.Value as string ?? "127.0.0.1";
+        int port = settings?.GetItemByPath(PORT_SETTING)?.Value is int p ? p : (int)IBConnectionPortType.IBGateway;
+
+        client = new IBClient();
+        using var accountsReceived = new ManualResetEventSlim(false);
+        client.ManagedAccounts = m => { accounts = m.AccountsList; accountsReceived.Set(); };
+        client.ContractDetails = m => { if (contractRequests.TryGetValue(m.RequestId, out var w)) w.Add(m.ContractDetails); };
+        client.ContractDetailsEnd = m => { if (contractRequests.TryRemove(m.RequestId, out var w)) w.Finish(); };
+        client.Error = Client_Error;
+        client.TickPrice = Client_TickPrice;
+        client.TickSize = Client_TickSize;
+        client.HistoricalData = m => { if (historyRequests.TryGetValue(m.RequestId, out var r)) lock (r.items) r.items.Add(ToBar(m.Bar)); };
+        client.HistoricalDataEnd = m => { if (historyRequests.TryGetValue(m.RequestId, out var r)) r.done.Set(); };
+        client.UpdatePortfolio = Client_UpdatePortfolio;
+
+        client.Connect(host, port, 0, connectRequestParameters.CancellationToken);
+        if (!client.Connected)
+            return ConnectionResult.CreateFail($"Can't connect to {host}:{port}", null);
+        if (!accountsReceived.Wait(RequestTimeout, connectRequestParameters.CancellationToken))
+            return ConnectionResult.CreateFail("No accounts from the gateway", null);
+        foreach (var account in accounts)
+            client.RequestAccountUpdates(true, account);
+        return ConnectionResult.CreateSuccess();
+    }
+
+    public override void Disconnect()
+    {
+        client?.Disconnect();
+        client?.Dispose();
+    }
+
+    public override IList<MessageAccount> GetAccounts(CancellationToken token) =>
+        accounts.Select(a => new MessageAccount { AccountId = a, AccountName = a }).ToList();
+
+    private void Client_Error(IBMessageError e)
+    {
+        if (contractRequests.TryRemove(e.RequestId, out var waiter))
+            waiter.Finish(e.ErrorMsg);
+        if (historyRequests.TryGetValue(e.RequestId, out var r))
+            r.done.Set();
+        Core.Instance.Loggers.Log($"{VENDOR_NAME}: {e.ErrorCode} {e.ErrorMsg}", LoggingLevel.Error);
+    }
+
+    #region Symbols
+
+    private protected string CreateSymbolIdOld(Contract c) =>
+        string.Join("|", c.Symbol, c.SecType, c.Currency, c.ConId.ToString(CultureInfo.InvariantCulture), c.Exchange);
+
+    private protected virtual string CreateSymbolId(Contract contract) => CreateSymbolIdOld(contract);
+
+    private protected virtual bool SkipStocksOnsearch(Contract contract) => false;
+
+    private protected virtual Contract GetContractByDestination(OrderRequestParameters parameters) => null;
+
+    private protected virtual void Client_UpdatePortfolio(IBMessageUpdatePortfolio e) { }
+
+    private static Contract ParseSymbolId(string symbolId)
+    {
+        var p = symbolId.Split('|');
+        if (p.Length != 5)
+            return null;
+        return new Contract { Symbol = p[0], SecType = p[1], Currency = p[2], ConId = int.Parse(p[3], CultureInfo.InvariantCulture), Exchange = p[4] };
+    }
+
+    private protected IBContractRequestWaiter RequestContractFromServer(Contract contract, CancellationToken token = default)
+    {
+        if (client is not { Connected: true })
+            return null;
+        int id = Interlocked.Increment(ref requestId);
+        var waiter = new IBContractRequestWaiter();
+        contractRequests[id] = waiter;
+        client.RequestContractDetails(id, contract);
+        waiter.Wait(RequestTimeout, token);
+        contractRequests.TryRemove(id, out _);
+        return waiter;
+    }
+
+    private MessageSymbol ToMessageSymbol(ContractDetails d)
+    {
+        var c = d.Contract;
+        string id = CreateSymbolId(c);
+        contractsCache[id] = c;
+        return new MessageSymbol(id)
+        {
+            Name = c.Symbol,
+            Description = d.LongName,
+            ExchangeId = c.Exchange,
+            SymbolType = c.SecType switch
+            {
+                IBClient.SECTYPE_STOCK => SymbolType.Equities,
+                IBClient.SECTYPE_FUTURE => SymbolType.Futures,
+                IBClient.SECTYPE_CASH => SymbolType.Forex,
+                IBClient.SECTYPE_OPTION => SymbolType.Options,
+                IBClient.SECTYPE_INDEX => SymbolType.Indexes,
+                IBClient.SECTYPE_CFD => SymbolType.CFD,
+                IBClient.SECTYPE_CRYPTO => SymbolType.Crypto,
+                _ => SymbolType.Synthetic
+            },
+            VariableTickList = new List<VariableTick> { new VariableTick(d.MinTick > 0 ? d.MinTick : 0.01, 1) },
+            QuotingCurrencyAssetID = c.Currency,
+            HistoryType = HistoryType.Last
+        };
+    }
+
+    public override IList<MessageSymbolInfo> SearchSymbols(SearchSymbolsRequestParameters requestParameters)
+    {
+        var waiter = RequestContractFromServer(new Contract { Symbol = requestParameters.FilterName }, requestParameters.CancellationToken);
+        if (waiter is not { isFinish: true })
+            return new List<MessageSymbolInfo>();
+        return waiter.Response.Where(d => !SkipStocksOnsearch(d.Contract)).Select(d => (MessageSymbolInfo)ToMessageSymbol(d)).ToList();
+    }
+
+    public override MessageSymbol GetNonFixedSymbol(GetSymbolRequestParameters requestParameters)
+    {
+        if (!contractsCache.TryGetValue(requestParameters.SymbolId, out var contract))
+            contract = ParseSymbolId(requestParameters.SymbolId);
+        if (contract == null)
+            return null;
+        var waiter = RequestContractFromServer(contract, requestParameters.CancellationToken);
+        if (waiter is not { isFinish: true } || waiter.Response.Count == 0)
+            return null;
+        var symbol = ToMessageSymbol(waiter.Response[0]);
+        contractsCache[requestParameters.SymbolId] = waiter.Response[0].Contract;
+        return symbol;
+    }
+
+    #endregion
+
+    #region Quotes
+
+    public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
+    {
+        if (!contractsCache.TryGetValue(parameters.SymbolId, out var contract) || client == null)
+            return;
+        if (marketDataRequests.Values.Contains(parameters.SymbolId))
+            return;
+        int id = Interlocked.Increment(ref requestId);
+        marketDataRequests[id] = parameters.SymbolId;
+        client.RequestMarketData(id, contract, "", false);
+    }
+
+    public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
+    {
+        foreach (var pair in marketDataRequests.Where(p => p.Value == parameters.SymbolId).ToList())
+        {
+            marketDataRequests.TryRemove(pair.Key, out _);
+            lastQuotes.TryRemove(pair.Key, out _);
+            client?.CancelMarketData(pair.Key);
+        }
+    }
+
+    // Tick field codes: 0 bid size, 1 bid, 2 ask, 3 ask size, 4 last, 5 last size.
+    private void Client_TickPrice(IBMessageTickPrice e)
+    {
+        if (!marketDataRequests.TryGetValue(e.TickerId, out var symbolId))
+            return;
+        var q = lastQuotes.GetValueOrDefault(e.TickerId);
+        switch (e.TickType)
+        {
+            case 1: q.bid = e.Price; break;
+            case 2: q.ask = e.Price; break;
+            case 4: PushMessage(new Last(symbolId, e.Price, 0, DateTime.UtcNow)); return;
+            default: return;
+        }
+        lastQuotes[e.TickerId] = q;
+        if (q.bid > 0 && q.ask > 0)
+            PushMessage(new Quote(symbolId, q.bid, q.bidSize, q.ask, q.askSize, DateTime.UtcNow));
+    }
+
+    private void Client_TickSize(IBMessageTickSize e)
+    {
+        if (!marketDataRequests.ContainsKey(e.TickerId))
+            return;
+        var q = lastQuotes.GetValueOrDefault(e.TickerId);
+        if (e.TickType == 0) q.bidSize = (double)e.Size;
+        else if (e.TickType == 3) q.askSize = (double)e.Size;
+        else return;
+        lastQuotes[e.TickerId] = q;
+    }
+
+    #endregion
+
+    #region History
+
+    private static HistoryItemBar ToBar(Bar bar)
+    {
+        var time = DateTime.SpecifyKind(DateTime.ParseExact(bar.Time.Trim()[..8], IBClient.DATE_TIME_FORMAT, CultureInfo.InvariantCulture), DateTimeKind.Utc);
+        return new HistoryItemBar { TicksLeft = time.Ticks, Open = bar.Open, High = bar.High, Low = bar.Low, Close = bar.Close, Volume = (double)bar.Volume };
+    }
+
+    public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters)
+    {
+        if (client == null || !contractsCache.TryGetValue(requestParameters.SymbolId, out var contract))
+            return new List<IHistoryItem>();
+        int days = Math.Max(1, (int)Math.Ceiling((requestParameters.ToTime - requestParameters.FromTime).TotalDays));
+        int id = Interlocked.Increment(ref requestId);
+        var request = (items: new List<IHistoryItem>(), done: new ManualResetEventSlim(false));
+        historyRequests[id] = request;
+        client.RequestHistoricalData(id, contract, requestParameters.ToTime.ToUniversalTime().ToString(IBClient.HISTORY_REQUEST_TIME_FORMAT_UTC, CultureInfo.InvariantCulture),
+            $"{days} D", "1 day", "TRADES", 0, false);
+        try { request.done.Wait(RequestTimeout, requestParameters.CancellationToken); }
+        catch (OperationCanceledException) { }
+        historyRequests.TryRemove(id, out _);
+        lock (request.items)
+            return request.items.Where(i => i.TicksLeft >= requestParameters.FromTime.Ticks && i.TicksLeft <= requestParameters.ToTime.Ticks).ToList();
+    }
+
+    #endregion
+}

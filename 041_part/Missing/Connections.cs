@@ -1,0 +1,331 @@
+// The connections the entry vendor creates (HuobiApiConnection, HuobiApifConnection, HuobiApisConnection,
+// HuobiApiiConnection and their HuobiTrading* forms) were absent; written from their callers: one connection per
+// market, the market's public REST routes (the exchange's documented API) and its market WebSocket. The trading form
+// signs private REST requests with the part's HuobiGlobalSigner and HuobiGlobalParametersCollection.
+using System.IO.Compression;
+using System.Net.Http;
+using System.Net.WebSockets;
+using System.Text;
+using HuobiGlobalFullVendor.API;
+using HuobiGlobalVendor;
+using HuobiGlobalVendor.SignGeneration;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using TradingPlatform.BusinessLayer;
+
+namespace HuobiGlobalFullVendor
+{
+    /// <summary>An answer of the exchange with status "error" (or an HTTP error).</summary>
+    internal sealed class HuobiApiException : Exception
+    {
+        public HuobiApiException(string message) : base(message) { }
+    }
+
+    /// <summary>The kinds of market the four connections serve.</summary>
+    internal enum HuobiMarket
+    {
+        Spot,
+        Futures,
+        LinearSwap,
+        InverseSwap
+    }
+
+    internal abstract class HuobiConnectionBase : IDisposable
+    {
+        protected readonly HttpClient http = new() { Timeout = TimeSpan.FromSeconds(30) };
+
+        protected HuobiConnectionBase(HuobiEndpoint endpoint) => Endpoint = endpoint;
+
+        public HuobiEndpoint Endpoint { get; }
+
+        public abstract HuobiMarket Market { get; }
+
+        /// <summary>The REST route of the market's instruments.</summary>
+        public abstract string SymbolsPath { get; }
+
+        /// <summary>The REST route of the market's candles.</summary>
+        public abstract string KlinePath { get; }
+
+        /// <summary>The query name of the instrument in the candle request.</summary>
+        public virtual string KlineSymbolParameter => "contract_code";
+
+        public HuobiMarketStream Stream { get; private set; }
+
+        public JToken Get(string path, IEnumerable<KeyValuePair<string, string>> query, CancellationToken token)
+        {
+            var url = new Uri(Endpoint.RestUri, path);
+            var text = query == null ? url.ToString() : url + "?" + string.Join("&", query.Select(p => Uri.EscapeDataString(p.Key) + "=" + Uri.EscapeDataString(p.Value)));
+            using var response = http.GetAsync(text, token).GetAwaiter().GetResult();
+            return Read(response, token);
+        }
+
+        protected static JToken Read(HttpResponseMessage response, CancellationToken token)
+        {
+            var body = response.Content.ReadAsStringAsync(token).GetAwaiter().GetResult();
+            JToken json;
+            try
+            {
+                json = JToken.Parse(body);
+            }
+            catch (JsonException)
+            {
+                throw new HuobiApiException($"{(int)response.StatusCode} {response.ReasonPhrase}");
+            }
+
+            var envelope = json.ToObject<HuobiGlobalAPI>();
+            if (envelope?.Status == "error" || !response.IsSuccessStatusCode)
+                throw new HuobiApiException(envelope?.ErrorMessage ?? (string)json["err_msg"] ?? $"{(int)response.StatusCode} {response.ReasonPhrase}");
+
+            return json;
+        }
+
+        public void OpenStream(CancellationToken token)
+        {
+            Stream?.Dispose();
+            Stream = new HuobiMarketStream(Endpoint.WebSocketUri);
+            Stream.Connect(token);
+        }
+
+        public void CloseStream()
+        {
+            Stream?.Dispose();
+            Stream = null;
+        }
+
+        public virtual void Dispose()
+        {
+            CloseStream();
+            http.Dispose();
+        }
+    }
+
+    internal class HuobiApiConnection : HuobiConnectionBase
+    {
+        public HuobiApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public override HuobiMarket Market => HuobiMarket.Spot;
+        public override string SymbolsPath => "v1/common/symbols";
+        public override string KlinePath => "market/history/kline";
+        public override string KlineSymbolParameter => "symbol";
+    }
+
+    internal class HuobiApifConnection : HuobiConnectionBase
+    {
+        public HuobiApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public override HuobiMarket Market => HuobiMarket.Futures;
+        public override string SymbolsPath => "api/v1/contract_contract_info";
+        public override string KlinePath => "market/history/kline";
+        public override string KlineSymbolParameter => "symbol";
+    }
+
+    internal class HuobiApisConnection : HuobiConnectionBase
+    {
+        public HuobiApisConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public override HuobiMarket Market => HuobiMarket.LinearSwap;
+        public override string SymbolsPath => "linear-swap-api/v1/swap_contract_info";
+        public override string KlinePath => "linear-swap-ex/market/history/kline";
+    }
+
+    internal class HuobiApiiConnection : HuobiConnectionBase
+    {
+        public HuobiApiiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public override HuobiMarket Market => HuobiMarket.InverseSwap;
+        public override string SymbolsPath => "swap-api/v1/swap_contract_info";
+        public override string KlinePath => "swap-ex/market/history/kline";
+    }
+
+    /// <summary>The spot connection with the keys: signed private REST requests.</summary>
+    internal class HuobiTradingApiConnection : HuobiApiConnection
+    {
+        public HuobiTradingApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+
+        /// <summary>
+        /// A signed request: the key, method, version and time join the query, the part's signer signs method, host,
+        /// path and the sorted query with the secret, and the signature is added last.
+        /// </summary>
+        public JToken SendSigned(HttpMethod method, string path, HuobiGlobalParametersCollection query, object body, CancellationToken token)
+        {
+            var parameters = new HuobiGlobalParametersCollection(query)
+                .AddParam("AccessKeyId", Endpoint.ApplicationId)
+                .AddParam("SignatureMethod", "HmacSHA256")
+                .AddParam("SignatureVersion", "2")
+                .AddParam("Timestamp", Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss"));
+            var url = new Uri(Endpoint.RestUri, path);
+            var signed = parameters.BuildParams();
+            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.AccessToken, method.Method, url.Authority, url.AbsolutePath, signed);
+
+            using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
+            if (method == HttpMethod.Post)
+                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
+            using var response = http.SendAsync(request, token).GetAwaiter().GetResult();
+            return Read(response, token);
+        }
+    }
+
+    /// <summary>The derivative connections with the keys (the keys are kept; these markets run market data here).</summary>
+    internal class HuobiTradingApifConnection : HuobiApifConnection
+    {
+        public HuobiTradingApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+    }
+
+    internal class HuobiTradingApisConnection : HuobiApisConnection
+    {
+        public HuobiTradingApisConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+    }
+
+    internal class HuobiTradingApiiConnection : HuobiApiiConnection
+    {
+        public HuobiTradingApiiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+    }
+
+    /// <summary>
+    /// The market WebSocket: frames are JSON, gzip-compressed by the exchange; {"ping":n} is answered {"pong":n};
+    /// a subscription ({"sub":topic,"id":id}) waits for its reply (the part's HuobiGlobalSubscribeResponseWaiter);
+    /// pushes carry the topic in "ch" and the data in "tick".
+    /// </summary>
+    internal sealed class HuobiMarketStream : IDisposable
+    {
+        private readonly Uri uri;
+        private readonly ClientWebSocket socket = new();
+        private readonly CancellationTokenSource stop = new();
+        private readonly SemaphoreSlim sendLock = new(1, 1);
+        private readonly Dictionary<long, HuobiGlobalSubscribeResponseWaiter> waiters = new();
+        private long lastId;
+
+        public HuobiMarketStream(Uri uri) => this.uri = uri;
+
+        public event Action<string, JToken> Data;
+
+        public bool IsOpen => socket.State == WebSocketState.Open;
+
+        public void Connect(CancellationToken token)
+        {
+            socket.ConnectAsync(uri, token).GetAwaiter().GetResult();
+            _ = Task.Run(ReceiveLoop);
+        }
+
+        public void Subscribe(string topic, CancellationToken token) => Request("sub", topic, token);
+
+        public void Unsubscribe(string topic, CancellationToken token) => Request("unsub", topic, token);
+
+        private void Request(string operation, string topic, CancellationToken token)
+        {
+            var id = Interlocked.Increment(ref lastId);
+            var waiter = new HuobiGlobalSubscribeResponseWaiter(id);
+            lock (waiters)
+                waiters[id] = waiter;
+            try
+            {
+                Send(new JObject { [operation] = topic, ["id"] = id.ToString() }.ToString(Formatting.None));
+                if (!waiter.WaitForResponse(TimeSpan.FromSeconds(10), token))
+                    throw new HuobiApiException($"No answer to {operation} {topic}");
+                if (waiter.Response.Status != "ok")
+                    throw new HuobiApiException(waiter.Response.ErrorMessage ?? waiter.Response.ErrorCode);
+            }
+            finally
+            {
+                lock (waiters)
+                    waiters.Remove(id);
+            }
+        }
+
+        private void Send(string text)
+        {
+            sendLock.Wait();
+            try
+            {
+                socket.SendAsync(Encoding.UTF8.GetBytes(text), WebSocketMessageType.Text, true, stop.Token).GetAwaiter().GetResult();
+            }
+            finally
+            {
+                sendLock.Release();
+            }
+        }
+
+        private async Task ReceiveLoop()
+        {
+            var buffer = new byte[64 * 1024];
+            var message = new MemoryStream();
+            try
+            {
+                while (socket.State == WebSocketState.Open && !stop.IsCancellationRequested)
+                {
+                    var result = await socket.ReceiveAsync(buffer, stop.Token);
+                    if (result.MessageType == WebSocketMessageType.Close)
+                        break;
+                    message.Write(buffer, 0, result.Count);
+                    if (!result.EndOfMessage)
+                        continue;
+                    var bytes = message.ToArray();
+                    message.SetLength(0);
+                    try
+                    {
+                        OnMessage(Decode(bytes));
+                    }
+                    catch (Exception ex)
+                    {
+                        Core.Instance.Loggers.Log(ex);
+                    }
+                }
+            }
+            catch
+            {
+                // the connection ended
+            }
+        }
+
+        private static string Decode(byte[] bytes)
+        {
+            if (bytes.Length > 2 && bytes[0] == 0x1f && bytes[1] == 0x8b)
+            {
+                using var gzip = new GZipStream(new MemoryStream(bytes), CompressionMode.Decompress);
+                using var reader = new StreamReader(gzip, Encoding.UTF8);
+                return reader.ReadToEnd();
+            }
+
+            return Encoding.UTF8.GetString(bytes);
+        }
+
+        private void OnMessage(string text)
+        {
+            var json = JObject.Parse(text);
+            if (json["ping"] != null)
+            {
+                Send(new JObject { ["pong"] = json["ping"] }.ToString(Formatting.None));
+                return;
+            }
+
+            if (json["ch"] != null && json["tick"] != null)
+            {
+                Data?.Invoke((string)json["ch"], json["tick"]);
+                return;
+            }
+
+            if (long.TryParse((string)json["id"], out var id))
+            {
+                HuobiGlobalSubscribeResponseWaiter waiter;
+                lock (waiters)
+                    waiters.TryGetValue(id, out waiter);
+                if (waiter != null)
+                {
+                    waiter.Response = json.ToObject<HuobiGlobalAPI>();
+                    waiter.isFinish = true;
+                }
+            }
+        }
+
+        public void Dispose()
+        {
+            stop.Cancel();
+            try
+            {
+                if (socket.State == WebSocketState.Open)
+                    socket.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None).Wait(1000);
+            }
+            catch
+            {
+                // already gone
+            }
+            socket.Dispose();
+        }
+    }
+}

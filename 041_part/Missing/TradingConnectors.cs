@@ -1,0 +1,228 @@
+// The trading connectors the entry vendor's advanced mode creates (HuobiSpotTradingConnector and the three
+// derivative forms) were absent; written from their callers. The spot one adds the signed private REST API of the
+// exchange's spot account: accounts, balances, open orders, limit/market place and cancel (the part's
+// HuobiSpotOrderType/HuobiSpotOrderState name the wire values). The derivative forms keep their keys and serve
+// market data: the part's derivative trading (HuobiGlobalFullVendorBase and its clients) stands on absent types.
+using System.Globalization;
+using System.Net.Http;
+using HuobiGlobalFullVendor.API;
+using HuobiGlobalVendor.SignGeneration;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace HuobiGlobalFullVendor
+{
+    internal class HuobiSpotTradingConnector : HuobiSpotConnector
+    {
+        /// <summary>The settings' default: no account chosen, the first spot account is used.</summary>
+        private const string ANY_ACCOUNT = "VALUE";
+        private readonly string accountSetting;
+        private readonly HuobiTradingApiConnection trading;
+        private long requestId;
+
+        public HuobiSpotTradingConnector(HuobiTradingApiConnection connection, string account) : base(connection)
+        {
+            trading = connection;
+            accountSetting = account;
+        }
+
+        /// <summary>The spot account orders go to.</summary>
+        internal string AccountId { get; private set; }
+
+        public override ConnectionResult Connect(ConnectRequestParameters parameters)
+        {
+            var result = base.Connect(parameters);
+            if (!result.Success)
+                return result;
+            try
+            {
+                var accounts = trading.SendSigned(HttpMethod.Get, "v1/account/accounts", null, null, parameters.CancellationToken)["data"] as JArray ?? new JArray();
+                var spot = accounts.Where(a => (string)a["type"] == "spot").ToList();
+                var chosen = string.IsNullOrEmpty(accountSetting) || accountSetting == ANY_ACCOUNT
+                    ? spot.FirstOrDefault()
+                    : spot.FirstOrDefault(a => (string)a["id"] == accountSetting);
+                if (chosen == null)
+                    return ConnectionResult.CreateFail(loc._("Spot account not found"), null);
+                AccountId = (string)chosen["id"];
+                return result;
+            }
+            catch (Exception ex)
+            {
+                Connection.CloseStream();
+                return ConnectionResult.CreateFail(ex.Message, null);
+            }
+        }
+
+        public override IList<MessageAccount> GetAccounts(CancellationToken token) => new List<MessageAccount>
+        {
+            new MessageCryptoAccount { AccountId = AccountId, AccountName = "Spot " + AccountId, NettingType = NettingType.Default }
+        };
+
+        /// <summary>One balance per currency: "trade" is available, "frozen" reserved.</summary>
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
+        {
+            var balances = new Dictionary<string, MessageCryptoAssetBalances>();
+            var json = trading.SendSigned(HttpMethod.Get, $"v1/account/accounts/{AccountId}/balance", null, null, token);
+            foreach (var item in json["data"]?["list"] ?? new JArray())
+            {
+                var asset = ((string)item["currency"]).ToUpperInvariant();
+                if (!balances.TryGetValue(asset, out var balance))
+                    balances[asset] = balance = new MessageCryptoAssetBalances { AccountId = AccountId, AssetId = asset };
+                var amount = double.Parse((string)item["balance"], CultureInfo.InvariantCulture);
+                if ((string)item["type"] == "frozen")
+                    balance.ReservedBalance += amount;
+                else
+                    balance.AvailableBalance += amount;
+                balance.TotalBalance = balance.AvailableBalance + balance.ReservedBalance;
+                balance.Equity = balance.TotalBalance;
+            }
+
+            return balances.Values.ToList();
+        }
+
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
+        {
+            new LimitOrderType(TimeInForce.GTC),
+            new MarketOrderType(TimeInForce.IOC)
+        };
+
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
+        {
+            var query = new HuobiGlobalParametersCollection().AddParam("account-id", AccountId);
+            var json = trading.SendSigned(HttpMethod.Get, "v1/order/openOrders", query, null, token);
+            return (json["data"] ?? new JArray()).Select(CreateOrder).Where(o => o != null).ToList();
+        }
+
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+        {
+            var id = Interlocked.Increment(ref requestId);
+            var isBuy = parameters.Side == Side.Buy;
+            HuobiSpotOrderType type;
+            if (parameters.OrderTypeId == OrderType.Limit)
+                type = isBuy ? HuobiSpotOrderType.BuyLimit : HuobiSpotOrderType.SellLimit;
+            else if (parameters.OrderTypeId == OrderType.Market)
+                type = isBuy ? HuobiSpotOrderType.BuyMarket : HuobiSpotOrderType.SellMarket;
+            else
+                return TradingOperationResult.CreateError(id, loc._("Order type is not supported"));
+
+            var body = new Dictionary<string, string>
+            {
+                ["account-id"] = AccountId,
+                ["symbol"] = parameters.SymbolId,
+                ["type"] = JsonConvert.SerializeObject(type).Trim('"'),
+                ["amount"] = parameters.Quantity.ToString(CultureInfo.InvariantCulture),
+                ["source"] = "spot-api"
+            };
+            if (parameters.OrderTypeId == OrderType.Limit)
+                body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
+            try
+            {
+                var orderId = (string)trading.SendSigned(HttpMethod.Post, "v1/order/orders/place", null, body, parameters.CancellationToken)["data"];
+                PushMessage(new MessageOpenOrder(parameters.SymbolId)
+                {
+                    OrderId = orderId,
+                    AccountId = AccountId,
+                    OrderTypeId = parameters.OrderTypeId,
+                    Side = parameters.Side,
+                    Price = parameters.OrderTypeId == OrderType.Limit ? parameters.Price : double.NaN,
+                    TotalQuantity = parameters.Quantity,
+                    TimeInForce = parameters.TimeInForce,
+                    Status = OrderStatus.Opened,
+                    LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
+                });
+                return TradingOperationResult.CreateSuccess(id, orderId);
+            }
+            catch (Exception ex)
+            {
+                return TradingOperationResult.CreateError(id, ex.Message);
+            }
+        }
+
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+        {
+            var id = Interlocked.Increment(ref requestId);
+            try
+            {
+                trading.SendSigned(HttpMethod.Post, $"v1/order/orders/{parameters.OrderId}/submitcancel", null, null, parameters.CancellationToken);
+                PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
+                return TradingOperationResult.CreateSuccess(id, parameters.OrderId);
+            }
+            catch (Exception ex)
+            {
+                return TradingOperationResult.CreateError(id, ex.Message);
+            }
+        }
+
+        /// <summary>The account's fills ("match results") of the range, per symbol asked (all spot pairs when none).</summary>
+        public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
+        {
+            var result = new List<MessageTrade>();
+            foreach (var symbolId in parameters.SymbolIds?.Where(OwnsSymbol) ?? instruments.Keys)
+            {
+                var query = new HuobiGlobalParametersCollection()
+                    .AddParam("symbol", symbolId)
+                    .AddParam("start-time", new DateTimeOffset(parameters.From).ToUnixTimeMilliseconds().ToString())
+                    .AddParam("end-time", new DateTimeOffset(parameters.To).ToUnixTimeMilliseconds().ToString())
+                    .AddParam("size", "500");
+                foreach (var item in trading.SendSigned(HttpMethod.Get, "v1/order/matchresults", query, null, parameters.CancellationToken)["data"] ?? new JArray())
+                {
+                    var type = item["type"].ToObject<HuobiSpotOrderType>();
+                    result.Add(new MessageTrade
+                    {
+                        TradeId = (string)item["trade-id"] ?? (string)item["id"],
+                        SymbolId = (string)item["symbol"],
+                        AccountId = AccountId,
+                        OrderId = (string)item["order-id"],
+                        OrderTypeId = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit ? OrderType.Limit : OrderType.Market,
+                        Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell,
+                        Price = double.Parse((string)item["price"], CultureInfo.InvariantCulture),
+                        Quantity = double.Parse((string)item["filled-amount"], CultureInfo.InvariantCulture),
+                        DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime
+                    });
+                }
+            }
+
+            return result.OrderBy(t => t.DateTime).ToList();
+        }
+
+        /// <summary>An open order of the exchange ("buy-limit", "submitted"...) as the core's order.</summary>
+        private MessageOpenOrder CreateOrder(JToken item)
+        {
+            var type = item["type"].ToObject<HuobiSpotOrderType>();
+            var state = item["state"].ToObject<HuobiSpotOrderState>();
+            var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
+            var filled = double.Parse((string)item["filled-amount"] ?? "0", CultureInfo.InvariantCulture);
+            return new MessageOpenOrder((string)item["symbol"])
+            {
+                OrderId = (string)item["id"],
+                AccountId = (string)item["account-id"],
+                OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
+                Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell,
+                Price = isLimit ? double.Parse((string)item["price"], CultureInfo.InvariantCulture) : double.NaN,
+                TotalQuantity = double.Parse((string)item["amount"], CultureInfo.InvariantCulture),
+                FilledQuantity = filled,
+                Status = state == HuobiSpotOrderState.PartialFilled ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
+                OriginalStatus = (string)item["state"],
+                TimeInForce = TimeInForce.GTC,
+                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime
+            };
+        }
+    }
+
+    internal class HuobiFuturesTradingConnector : HuobiFuturesConnector
+    {
+        public HuobiFuturesTradingConnector(HuobiTradingApifConnection connection) : base(connection) { }
+    }
+
+    internal class HuobiSwapTradingConnector : HuobiSwapConnector
+    {
+        public HuobiSwapTradingConnector(HuobiTradingApisConnection connection) : base(connection) { }
+    }
+
+    internal class HuobiSwapReverseTradingConnector : HuobiSwapReverseConnector
+    {
+        public HuobiSwapReverseTradingConnector(HuobiTradingApiiConnection connection) : base(connection) { }
+    }
+}

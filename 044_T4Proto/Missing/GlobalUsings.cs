@@ -1,0 +1,4 @@
+// The vendor's names for the quote and session records the part holds under obfuscated names in src/_.
+global using MarketDataPriceLevel = 낷.Quote;
+global using MarketDataSessionStanding = 낷.DailyStatistics;
+global using TradingPlatform.BusinessLayer.Utils;

@@ -1,0 +1,34 @@
+namespace NativeClient
+{
+    /// <summary>
+    /// The settings the public vendor builds (absent under this name): the part's ConnectionSettings. This build's
+    /// reading of the arguments: the access key and password are the user's login, the static address is the host,
+    /// the demo/real account name is the operator id and the static endpoint its operator password.
+    /// </summary>
+    internal class ClientSettings : BellaVio.Internal.ConnectionSettings
+    {
+        public ClientSettings(string login, string password, string staticIp, string staticEndpoint, string username, int accountPort, bool securedConnection)
+            : base(login, password, username, staticEndpoint, staticIp, accountPort, securedConnection)
+        {
+        }
+    }
+
+    /// <summary>The client the public vendor builds (absent under this name): the part's MQTT client 낭냜.</summary>
+    internal class Client : 낭.낭냜
+    {
+        public Client(ClientSettings settings) : base(settings)
+        {
+        }
+    }
+
+    /// <summary>
+    /// The vendor the public vendor forwards to (absent under this name). It stands for the part's trading vendor
+    /// 낭.낭냻, which is not in this build (see the csproj), so it is that vendor's base: the market-data vendor 낭.낭넌.
+    /// </summary>
+    internal class TraderVendor : 낭.낭넌
+    {
+        public TraderVendor(Client client) : base(client)
+        {
+        }
+    }
+}

@@ -1,0 +1,258 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Reflection;
+using System.Threading;
+using Com.Lmax.Api;
+using Com.Lmax.Api.OrderBook;
+using Com.Lmax.Api.Position;
+using LMAXVendor;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+// The vendor names the part's classes under obfuscated names (namespace 낗). Each type here joins such a name to the
+// readable class the part holds (derived, or forwarding to it), with the members under the names the vendor calls.
+namespace 낗
+{
+    /// <summary>The signature guard: the part's DigitalSignatureVerify.</summary>
+    internal static class 낗내
+    {
+        internal static void 낿(string filePath) => LmaxVendor.DigitalSignatureVerify.Verify(filePath);
+    }
+
+    /// <summary>The product/version guard: the part's MainFormVerificationHelper.</summary>
+    internal static class 낗낹
+    {
+        internal static void 낿(Assembly first, Assembly second) => LmaxVendor.MainFormVerificationHelper.Verify(first, second);
+    }
+
+    /// <summary>The browser accounts' start (LmaxAccount.Initialize).</summary>
+    internal interface 낗낪
+    {
+        void 낒();
+    }
+
+    /// <summary>Sign-in details of the browser accounts (their ConnectionParameters).</summary>
+    internal sealed class 낗냓
+    {
+        public 낗냓(string userName, string password, bool isDemo)
+        {
+            UserName = userName;
+            Password = password;
+            IsDemo = isDemo;
+        }
+
+        public string UserName { get; }
+        public string Password { get; }
+        public bool IsDemo { get; }
+    }
+
+    /// <summary>An open position read from the web trading site (PositionRecord).</summary>
+    internal sealed class 낗냷
+    {
+        public 낗냷(string positionId, string symbol, double qty, DateTime openTime, double openPrice)
+        {
+            PositionId = positionId;
+            Symbol = symbol;
+            Qty = qty;
+            OpenTime = openTime;
+            OpenPrice = openPrice;
+        }
+
+        public string PositionId { get; }
+        public string Symbol { get; }
+        public double Qty { get; }
+        public DateTime OpenTime { get; }
+        public double OpenPrice { get; }
+    }
+
+    /// <summary>
+    /// Plain stand-in for the web browser accounts (WebSiteHelper for the trading site, LmaxFxAccount for the account
+    /// site; both left out, see the project file): no browser runs here, so a browser sign-in is refused, nothing is
+    /// read from the pages (no open positions, no open price) and the page's host is not reachable by ping.
+    /// </summary>
+    internal abstract class WebAccountStandIn : 낗낪
+    {
+        internal const string NoBrowser = "The web browser sign-in is not available: no browser runs here.";
+
+        private bool initialized;
+
+        void 낗낪.낒() => initialized = true;
+
+        internal ConnectionResult 낿(낗냓 parameters, CancellationToken token)
+        {
+            if (token.IsCancellationRequested)
+                return ConnectionResult.CreateCancelled(NoBrowser);
+            return ConnectionResult.CreateFail(initialized ? NoBrowser : "The web browser was not initialized.", null);
+        }
+
+        internal void 넌() => initialized = false;
+    }
+
+    internal sealed class 낗냅 : WebAccountStandIn
+    {
+        internal CultureInfo PageCultureInfo => CultureInfo.InvariantCulture;
+
+        internal PingResult 낰() => new PingResult { State = PingEnum.Disconnected };
+
+        internal Dictionary<string, 낗냷> 낒() => new Dictionary<string, 낗냷>();
+
+        internal double 낒(string orderId) => 낒().TryGetValue(orderId, out var record) ? record.OpenPrice : 0.0;
+    }
+
+    internal sealed class 낗낞 : WebAccountStandIn { }
+
+    /// <summary>A symbol's quote subscription state (OrderBookEventState): level one, all levels, the last book event.</summary>
+    internal sealed class 낗널
+    {
+        private readonly OrderBookEventState state = new OrderBookEventState();
+
+        internal bool 낒낼냧 { get => state.IsFirstSet; set => state.IsFirstSet = value; }
+
+        internal bool 낒낼냪 { get => state.IsSecondSet; set => state.IsSecondSet = value; }
+
+        internal OrderBookEvent 낒낼냟 { get => state.Event; set => state.Event = value; }
+    }
+
+    /// <summary>A position's stop-loss and take-profit offsets (PricePair: first the stop-loss, second the take-profit).</summary>
+    internal sealed class 낗넂 : PricePair
+    {
+        public 낗넂(decimal? stopLossOffset, decimal? takeProfitOffset) : base(stopLossOffset, takeProfitOffset) { }
+
+        internal decimal? 낒낼낸 { get => FirstPrice; set => FirstPrice = value; }
+
+        internal decimal? 낒낼낦 { get => SecondPrice; set => SecondPrice = value; }
+    }
+
+    /// <summary>An entry of a price pair; nothing in the part reads its members.</summary>
+    internal sealed class 낗냏 { }
+
+    /// <summary>A queued history request (HistoryRequestItem).</summary>
+    internal sealed class 낗냙 : HistoryRequestItem
+    {
+        internal HistoryRequestParameters 낒낼낵 { get => Parameters; set => Parameters = value; }
+
+        internal Action<IList<IHistoryItem>> 낒낼났 { get => Callback; set => Callback = value; }
+    }
+
+    /// <summary>The history request queue (HistoryRequestProcessor).</summary>
+    internal sealed class 낗넅 : HistoryRequestProcessor
+    {
+        internal Func<HistoryRequestParameters, IList<IHistoryItem>> 낒낼낡 { get => HistoryLoader; set => HistoryLoader = value; }
+    }
+
+    /// <summary>The position event queue (OpenPositionUpdateProcessor).</summary>
+    internal sealed class 낗낧
+    {
+        private readonly OpenPositionUpdateProcessor processor = new OpenPositionUpdateProcessor();
+
+        internal Action<PositionEvent> 낒낼낚 { get => processor.OnNotify; set => processor.OnNotify = value; }
+
+        internal void Start() => processor.Start();
+
+        internal void Stop() => processor.Stop();
+
+        internal void Push(PositionEvent positionEvent) => processor.Push(positionEvent);
+    }
+
+    /// <summary>The time zone lookup (TimeZoneUtility): a zone name to the system's zone, null when unknown.</summary>
+    internal static class 낗냢
+    {
+        internal static TimeZoneInfo 낿(string timeZoneId)
+        {
+            if (timeZoneId == null)
+                return null;
+            try
+            {
+                return TimeZoneInfo.FindSystemTimeZoneById(timeZoneId);
+            }
+            catch
+            {
+                return null;
+            }
+        }
+    }
+
+    /// <summary>The statement language of the account site's statement.</summary>
+    internal enum 낗냛 { 낒낼낟, 낒낼남, 낒낼냆, 낒낼냘, 낒낼낺, 낒낼날 }
+
+    /// <summary>The vendor's PnL calculation switch; it holds what the calculation uses and is on only while connected.</summary>
+    internal sealed class 낗낱
+    {
+        private readonly LmaxClient client;
+        private readonly 낗냅 siteHelper;
+        private readonly 낗낞 accountSite;
+        private readonly LMAXVendor.LMAXVendor vendor;
+        private readonly string login;
+
+        public 낗낱(LmaxClient client, 낗냅 siteHelper, 낗낞 accountSite, LMAXVendor.LMAXVendor vendor, string login)
+        {
+            this.client = client;
+            this.siteHelper = siteHelper;
+            this.accountSite = accountSite;
+            this.vendor = vendor;
+            this.login = login;
+        }
+
+        internal bool Enable { get; set; }
+    }
+
+    /// <summary>The toolkit (LMAXToolKit) under the names the vendor calls.</summary>
+    internal static class 낗냌
+    {
+        /// <summary>Currency pairs that are crypto.</summary>
+        internal static IEnumerable<string> 낒낼냼 => LMAXToolKit.cryptoCurrencies;
+
+        /// <summary>
+        /// Crypto instruments of the second crypto group. The names are in the part's hidden table, which is not in
+        /// the repository, so the set is empty.
+        /// </summary>
+        internal static readonly HashSet<string> 낒낼넄 = new HashSet<string>();
+
+        internal static long 낿(long lmaxTicks) => LMAXToolKit.LMAXTicksToMicrosoftTicks(lmaxTicks);
+
+        internal static bool 낿(Instrument instrument) => LMAXToolKit.IsUsesFixedCommission(instrument);
+
+        internal static Com.Lmax.Api.TimeInForce 낿(TradingPlatform.BusinessLayer.TimeInForce timeInForce) => LMAXToolKit.ConvertToLMAXTimeInForce(timeInForce);
+
+        internal static TradingPlatform.BusinessLayer.TimeInForce 낿(Com.Lmax.Api.TimeInForce timeInForce) => LMAXToolKit.ConvertLMAXTimeInForceToPlatformTimeInForce(timeInForce);
+
+        internal static string 낿(Com.Lmax.Api.Order.OrderType orderType) => LMAXToolKit.ConvertLmaxOrderTypeToPlatformOrderType(orderType);
+
+        internal static string 낒(string orderId) => LMAXToolKit.CreateStopLoss(orderId);
+
+        internal static string 낭(string orderId) => LMAXToolKit.CreateTakeProfit(orderId);
+
+        internal static double 낿(Side side, double openPrice, double offset) => LMAXToolKit.GetProfitLost(side, openPrice, offset);
+
+        internal static MessageClosePosition 낿(MessageOpenPosition position) => LMAXToolKit.GetClosePositionMessage(position);
+
+        internal static double 낿(Instrument instrument, double quantity, decimal ask, decimal rate) => LMAXToolKit.CalculateCommission(instrument, quantity, ask, rate);
+
+        internal static double 낿(Dictionary<string, Dictionary<double, double>> schedule, string instrumentName, double notionalValue) =>
+            LMAXToolKit.GetDepositCollateralRequirement(schedule, instrumentName, notionalValue);
+    }
+
+    /// <summary>
+    /// The report builders (LMAXReport, left out with the web pages it reads, see the project file). No report is
+    /// built: each gives null (the margin schedule too).
+    /// </summary>
+    internal static class 낗냲
+    {
+        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, ICollection<MessageSymbol> symbols) => null;
+
+        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges)
+        {
+            chargesBySymbol = null;
+            return null;
+        }
+
+        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, string accountName, Dictionary<string, Dictionary<double, double>> chargesBySymbol) => null;
+
+        internal static Report 낿(ReportRequestParameters parameters, 낗낞 tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol) => null;
+
+        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, string accountName) => null;
+
+        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, 낗낞 tradesLoader, 낗냅 loader, string accountName) => null;
+    }
+}

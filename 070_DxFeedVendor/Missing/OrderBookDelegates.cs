@@ -1,0 +1,7 @@
+// Missing from the part: the handler types of OrderBookReconstructor's events (written from their invocations).
+namespace 냡
+{
+    internal delegate void OrderBookHadlerDelegate(string symbol, IEnumerable<com.dxfeed.api.events.IDxOrder> asks, IEnumerable<com.dxfeed.api.events.IDxOrder> bids);
+
+    internal delegate void DXFeedDePthOrderHandlerDelegate(string symbol, com.dxfeed.api.events.IDxOrder order, bool needRemoveFromAsks, bool needRemoveFromBids, bool isRemoveEventOnly);
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer.Licence;
+
+/// <summary>The user signed in to the licence server (Core.Instance.Licences.CurrentUser).</summary>
+public class LicenceUser
+{
+    public string Login { get; set; }
+    public string Email { get; set; }
+}

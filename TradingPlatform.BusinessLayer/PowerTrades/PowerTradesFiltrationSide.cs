@@ -1,0 +1,9 @@
+namespace TradingPlatform.BusinessLayer.PowerTrades;
+
+/// <summary>Which trades a power-trades zone is built from: all, up-ticks only or down-ticks only.</summary>
+public enum PowerTradesFiltrationSide
+{
+    None,
+    Up,
+    Down,
+}

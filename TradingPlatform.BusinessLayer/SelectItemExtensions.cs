@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+public static class SelectItemExtensions
+{
+    /// <summary>The first item whose value equals the given one, or null.</summary>
+    public static SelectItem GetItemByValue(this IEnumerable<SelectItem> items, object value) =>
+        items?.FirstOrDefault(item => Equals(item.Value, value));
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>When a vendor serves volume analysis.</summary>
+public enum VolumeAnalysisAvailability
+{
+    None,
+    Always,
+}

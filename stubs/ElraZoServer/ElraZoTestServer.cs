@@ -1,0 +1,553 @@
+// Stands in for: the stock/options brokerage REST API and its market events socket that 005_ElraZo's vendor calls.
+// Requests carry "Authorization: Bearer <token>"; another token is answered 401 with a JSON fault. The server keeps
+// securities, option contracts, trades (from which quotes, time and sales, and bars are computed), accounts with cash,
+// orders and positions, and account history. A market order fills at the symbol's last trade price; a limit order
+// fills at once where it crosses the last price, else stays open until cancelled. Lists of one are sent as bare
+// objects and empty sections as "null", as the brokerage does. Times of time-and-sales requests are exchange time
+// (America/New_York); the replies' timestamps are Unix milliseconds.
+using System.Globalization;
+using System.Text.Json.Nodes;
+using ExchangeServers;
+
+namespace ElraZoServer;
+
+public sealed class ElraZoTestServer : LocalServer
+{
+    private sealed record Security(string Symbol, string Exchange, string Type, string Description);
+    private sealed record OptionContract(string Symbol, string Underlying, DateTime Expiration, double Strike, string OptionType);
+    private sealed record TradeTick(DateTime Time, double Price, double Size);
+
+    private sealed class AccountState
+    {
+        public string Number;
+        public double Cash;
+        public readonly Dictionary<string, (int Id, double Quantity, double CostBasis, DateTime Acquired)> Positions = new();
+        public readonly List<JsonObject> Orders = new();
+        public readonly List<JsonObject> History = new();
+    }
+
+    private static readonly TimeZoneInfo Exchange = TimeZoneInfo.FindSystemTimeZoneById("America/New_York");
+
+    private readonly object sync = new();
+    private readonly string token;
+    private readonly List<Security> securities = new();
+    private readonly List<OptionContract> options = new();
+    private readonly Dictionary<string, List<TradeTick>> trades = new();
+    private readonly Dictionary<string, (double Bid, double BidSize, double Ask, double AskSize, DateTime Time)> quotes = new();
+    private readonly Dictionary<string, AccountState> accounts = new();
+    private int nextOrderId = 1000;
+    private int nextPositionId = 1;
+    private int nextSession = 1;
+
+    public ElraZoTestServer(string token)
+    {
+        this.token = token;
+    }
+
+    /// <summary>Interval names of time-and-sales requests and their lengths (zero: ticks).</summary>
+    public Dictionary<string, TimeSpan> Intervals { get; } = new()
+    {
+        ["tick"] = TimeSpan.Zero,
+        ["1min"] = TimeSpan.FromMinutes(1),
+        ["5min"] = TimeSpan.FromMinutes(5),
+        ["15min"] = TimeSpan.FromMinutes(15)
+    };
+
+    /// <summary>Interval names of the daily history and how each groups days ("day", "week" or "month").</summary>
+    public Dictionary<string, string> HistoryIntervals { get; } = new()
+    {
+        ["daily"] = "day",
+        ["weekly"] = "week",
+        ["monthly"] = "month"
+    };
+
+    /// <summary>The requests received (method and path), in order.</summary>
+    public List<string> Requests { get; } = new();
+
+    /// <summary>The texts received on the market events socket.</summary>
+    public List<string> StreamRequests { get; } = new();
+
+    /// <summary>The ids of the streaming sessions handed out.</summary>
+    public List<string> StreamSessions { get; } = new();
+
+    public void AddSecurity(string symbol, string exchange, string type, string description)
+    {
+        lock (sync)
+            securities.Add(new Security(symbol, exchange, type, description));
+    }
+
+    public void AddOption(string symbol, string underlying, DateTime expiration, double strike, string optionType)
+    {
+        lock (sync)
+            options.Add(new OptionContract(symbol, underlying, expiration.Date, strike, optionType));
+    }
+
+    public void AddTrade(string symbol, DateTime timeUtc, double price, double size)
+    {
+        lock (sync)
+        {
+            if (!trades.TryGetValue(symbol, out var list))
+                trades[symbol] = list = new List<TradeTick>();
+            list.Add(new TradeTick(timeUtc, price, size));
+            list.Sort((a, b) => a.Time.CompareTo(b.Time));
+        }
+    }
+
+    public void SetQuote(string symbol, double bid, double bidSize, double ask, double askSize, DateTime timeUtc)
+    {
+        lock (sync)
+            quotes[symbol] = (bid, bidSize, ask, askSize, timeUtc);
+    }
+
+    public void AddAccount(string number, double cash)
+    {
+        lock (sync)
+            accounts[number] = new AccountState { Number = number, Cash = cash };
+    }
+
+    public double Cash(string account)
+    {
+        lock (sync)
+            return accounts[account].Cash;
+    }
+
+    /// <summary>The status of an order ("open", "filled", "canceled", "rejected").</summary>
+    public string OrderStatus(int id)
+    {
+        lock (sync)
+            return accounts.Values.SelectMany(a => a.Orders).FirstOrDefault(o => (int)o["id"] == id)?["status"]?.GetValue<string>();
+    }
+
+    /// <summary>The query of the last order request (side, class, symbol, option_symbol, tag...).</summary>
+    public IReadOnlyDictionary<string, string> LastOrderRequest { get; private set; }
+
+    /// <summary>Places an order for the account as the order route does (the route's query parameters); the reply's text.</summary>
+    public string SubmitOrder(string account, Dictionary<string, string> query)
+    {
+        lock (sync)
+            return PlaceOrder(Account(account), query).Body;
+    }
+
+    /// <summary>Whether the account holds a position in the symbol.</summary>
+    public bool HasPosition(string account, string symbol)
+    {
+        lock (sync)
+            return accounts[account].Positions.ContainsKey(symbol);
+    }
+
+    /// <summary>Pushes a text to every open market events session.</summary>
+    public void Publish(string text)
+    {
+        foreach (var session in Sessions)
+            session.Send(text);
+    }
+
+    protected override void OnMessage(WebSocketSession session, string text)
+    {
+        lock (sync)
+            StreamRequests.Add(text);
+    }
+
+    protected override HttpResponseData OnHttp(HttpRequestData request)
+    {
+        lock (sync)
+        {
+            Requests.Add(request.Method + " " + request.Path);
+            if (request.Header("Authorization") != "Bearer " + token)
+                return Fault(401, "Invalid Access Token", "keymanagement.service.invalid_access_token");
+
+            var q = request.QueryParameters;
+            var parts = request.Path.Trim('/').Split('/');
+            try
+            {
+                switch (request.Method, parts)
+                {
+                    case ("GET", ["v1", "user", "profile"]):
+                        return Ok(new JsonObject
+                        {
+                            ["profile"] = new JsonObject
+                            {
+                                ["id"] = "id-user",
+                                ["name"] = "Test User",
+                                ["account"] = List(accounts.Values.Select(a => (JsonNode)new JsonObject
+                                {
+                                    ["account_number"] = a.Number,
+                                    ["classification"] = "individual",
+                                    ["date_created"] = "2020-01-02T10:00:00Z",
+                                    ["day_trader"] = false,
+                                    ["option_level"] = 2,
+                                    ["status"] = "active",
+                                    ["type"] = "margin",
+                                    ["last_update_date"] = "2024-01-02T10:00:00Z"
+                                }))
+                            }
+                        });
+                    case ("GET", ["v1", "accounts", var id, "balances"]):
+                        return Balances(Account(id));
+                    case ("GET", ["v1", "accounts", var id, "positions"]):
+                    {
+                        var account = Account(id);
+                        return Ok(new JsonObject
+                        {
+                            ["positions"] = account.Positions.Count == 0 ? "null" : new JsonObject
+                            {
+                                ["position"] = List(account.Positions.Select(p => (JsonNode)new JsonObject
+                                {
+                                    ["id"] = p.Value.Id,
+                                    ["symbol"] = p.Key,
+                                    ["quantity"] = p.Value.Quantity,
+                                    ["cost_basis"] = p.Value.CostBasis,
+                                    ["date_acquired"] = p.Value.Acquired.ToString("o")
+                                }))
+                            }
+                        });
+                    }
+                    case ("GET", ["v1", "accounts", var id, "orders"]):
+                    {
+                        var account = Account(id);
+                        return Ok(new JsonObject
+                        {
+                            ["orders"] = account.Orders.Count == 0 ? "null" : new JsonObject { ["order"] = List(account.Orders.Select(o => o.DeepClone())) }
+                        });
+                    }
+                    case ("GET", ["v1", "accounts", var id, "orders", var orderId]):
+                    {
+                        var order = Account(id).Orders.FirstOrDefault(o => o["id"]!.ToString() == orderId);
+                        return order == null ? Fault(404, "Order not found", "order.not_found") : Ok(new JsonObject { ["order"] = order.DeepClone() });
+                    }
+                    case ("POST", ["v1", "accounts", var id, "orders"]):
+                        return PlaceOrder(Account(id), q);
+                    case ("PUT", ["v1", "accounts", var id, "orders", var orderId]):
+                        return ModifyOrder(Account(id), orderId, q);
+                    case ("DELETE", ["v1", "accounts", var id, "orders", var orderId]):
+                        return CancelOrder(Account(id), orderId);
+                    case ("GET", ["v1", "accounts", var id, "history"]):
+                        return History(Account(id), q);
+                    case ("GET", ["v1", "markets", "lookup"]):
+                        return Lookup(q);
+                    case ("GET", ["v1", "markets", "quotes"]):
+                        return Quotes(q["symbols"].Split(',', StringSplitOptions.RemoveEmptyEntries));
+                    case ("GET", ["v1", "markets", "timesales"]):
+                        return TimeSales(q);
+                    case ("GET", ["v1", "markets", "history"]):
+                        return DailyHistory(q);
+                    case ("GET", ["v1", "markets", "options", "expirations"]):
+                    {
+                        var dates = options.Where(o => o.Underlying == q["symbol"]).Select(o => o.Expiration).Distinct().OrderBy(d => d).ToList();
+                        return Ok(new JsonObject
+                        {
+                            ["expirations"] = dates.Count == 0 ? "null" : new JsonObject { ["date"] = List(dates.Select(d => (JsonNode)d.ToString("yyyy-MM-dd"))) }
+                        });
+                    }
+                    case ("GET", ["v1", "markets", "options", "chains"]):
+                    {
+                        var expiration = DateTime.ParseExact(q["expiration"], "yyyy-MM-dd", CultureInfo.InvariantCulture);
+                        var chain = options.Where(o => o.Underlying == q["symbol"] && o.Expiration == expiration).ToList();
+                        return Ok(new JsonObject
+                        {
+                            ["options"] = chain.Count == 0 ? "null" : new JsonObject
+                            {
+                                ["option"] = List(chain.Select(o => (JsonNode)new JsonObject
+                                {
+                                    ["symbol"] = o.Symbol,
+                                    ["underlying"] = o.Underlying,
+                                    ["strike"] = o.Strike,
+                                    ["expiration_date"] = o.Expiration.ToString("yyyy-MM-dd"),
+                                    ["option_type"] = o.OptionType
+                                }))
+                            }
+                        });
+                    }
+                    case ("POST", ["v1", "markets", "events", "session"]):
+                    {
+                        var session = "session-" + nextSession++;
+                        StreamSessions.Add(session);
+                        return Ok(new JsonObject { ["stream"] = new JsonObject { ["url"] = WsUrl("/v1/markets/events"), ["sessionid"] = session } });
+                    }
+                }
+            }
+            catch (KeyNotFoundException e)
+            {
+                return Fault(400, e.Message, "request.invalid");
+            }
+            return Fault(404, "Resource not found", "resource.not_found");
+        }
+    }
+
+    private AccountState Account(string id) =>
+        accounts.TryGetValue(id, out var account) ? account : throw new KeyNotFoundException("Unknown account " + id);
+
+    private HttpResponseData Balances(AccountState account)
+    {
+        var marketValue = account.Positions.Sum(p => p.Value.Quantity * LastPrice(p.Key));
+        return Ok(new JsonObject
+        {
+            ["balances"] = new JsonObject
+            {
+                ["account_type"] = "margin",
+                ["total_cash"] = account.Cash,
+                ["market_value"] = marketValue,
+                ["total_equity"] = account.Cash + marketValue,
+                ["equity"] = account.Cash + marketValue,
+                ["pending_orders_count"] = account.Orders.Count(o => (string)o["status"] == "open"),
+                ["margin"] = new JsonObject { ["stock_buying_power"] = 2 * account.Cash, ["option_buying_power"] = account.Cash }
+            }
+        });
+    }
+
+    private double LastPrice(string symbol) =>
+        trades.TryGetValue(symbol, out var list) && list.Count > 0 ? list[^1].Price : double.NaN;
+
+    private HttpResponseData PlaceOrder(AccountState account, IReadOnlyDictionary<string, string> q)
+    {
+        LastOrderRequest = q;
+        var orderClass = q["class"];
+        var side = q["side"];
+        var type = q["type"];
+        var quantity = int.Parse(q["quantity"], CultureInfo.InvariantCulture);
+        var symbol = orderClass == "option" ? q.GetValueOrDefault("option_symbol") : q["symbol"];
+        if (string.IsNullOrEmpty(symbol) || (orderClass == "option" ? options.All(o => o.Symbol != symbol) : securities.All(s => s.Symbol != symbol)))
+            return Ok(new JsonObject { ["errors"] = new JsonObject { ["error"] = "Invalid symbol " + symbol } });
+        if (quantity <= 0)
+            return Ok(new JsonObject { ["errors"] = new JsonObject { ["error"] = "Invalid quantity" } });
+        if (type is "limit" or "stop_limit" && !q.ContainsKey("price"))
+            return Ok(new JsonObject { ["errors"] = new JsonObject { ["error"] = "A limit order needs a price" } });
+
+        var order = new JsonObject
+        {
+            ["id"] = nextOrderId++,
+            ["type"] = type,
+            ["symbol"] = orderClass == "option" ? q["symbol"] : symbol,
+            ["side"] = side,
+            ["quantity"] = quantity,
+            ["status"] = "open",
+            ["duration"] = q["duration"],
+            ["price"] = q.TryGetValue("price", out var p) ? double.Parse(p, CultureInfo.InvariantCulture) : 0,
+            ["stop_price"] = q.TryGetValue("stop", out var s) ? double.Parse(s, CultureInfo.InvariantCulture) : 0,
+            ["avg_fill_price"] = 0,
+            ["exec_quantity"] = 0,
+            ["remaining_quantity"] = quantity,
+            ["create_date"] = DateTime.UtcNow.ToString("o"),
+            ["transaction_date"] = DateTime.UtcNow.ToString("o"),
+            ["class"] = orderClass,
+            ["tag"] = q.GetValueOrDefault("tag")
+        };
+        if (orderClass == "option")
+            order["option_symbol"] = symbol;
+        account.Orders.Add(order);
+
+        var last = LastPrice(symbol);
+        var buy = side.StartsWith("buy");
+        if (type == "market" || (type == "limit" && !double.IsNaN(last) && (buy ? last <= (double)order["price"] : last >= (double)order["price"])))
+            Fill(account, order, symbol, buy ? quantity : -quantity, type == "market" ? last : (double)order["price"]);
+
+        return Ok(new JsonObject { ["order"] = new JsonObject { ["id"] = (int)order["id"], ["status"] = "ok" } });
+    }
+
+    private void Fill(AccountState account, JsonObject order, string symbol, double signedQuantity, double price)
+    {
+        order["status"] = "filled";
+        order["exec_quantity"] = Math.Abs(signedQuantity);
+        order["remaining_quantity"] = 0;
+        order["avg_fill_price"] = price;
+        order["transaction_date"] = DateTime.UtcNow.ToString("o");
+        account.Cash -= signedQuantity * price;
+
+        account.Positions.TryGetValue(symbol, out var position);
+        var quantity = position.Quantity + signedQuantity;
+        if (quantity == 0)
+            account.Positions.Remove(symbol);
+        else if (position.Id == 0)
+            account.Positions[symbol] = (nextPositionId++, quantity, quantity * price, DateTime.UtcNow);
+        else
+            account.Positions[symbol] = (position.Id, quantity, position.CostBasis + signedQuantity * price, position.Acquired);
+
+        account.History.Add(new JsonObject
+        {
+            ["amount"] = -signedQuantity * price,
+            ["date"] = DateTime.UtcNow.ToString("o"),
+            ["type"] = "trade",
+            ["trade"] = new JsonObject
+            {
+                ["commission"] = 0,
+                ["description"] = order["side"]!.ToString(),
+                ["price"] = price,
+                ["quantity"] = signedQuantity,
+                ["symbol"] = symbol,
+                ["trade_type"] = order["class"]!.ToString()
+            }
+        });
+    }
+
+    private HttpResponseData ModifyOrder(AccountState account, string orderId, IReadOnlyDictionary<string, string> q)
+    {
+        var order = account.Orders.FirstOrDefault(o => o["id"]!.ToString() == orderId);
+        if (order == null || (string)order["status"] != "open")
+            return Ok(new JsonObject { ["errors"] = new JsonObject { ["error"] = "Order " + orderId + " cannot be changed" } });
+        order["type"] = q["type"];
+        order["duration"] = q["duration"];
+        if (q.TryGetValue("price", out var p))
+            order["price"] = double.Parse(p, CultureInfo.InvariantCulture);
+        if (q.TryGetValue("stop", out var s))
+            order["stop_price"] = double.Parse(s, CultureInfo.InvariantCulture);
+        return Ok(new JsonObject { ["order"] = new JsonObject { ["id"] = (int)order["id"], ["status"] = "ok" } });
+    }
+
+    private HttpResponseData CancelOrder(AccountState account, string orderId)
+    {
+        var order = account.Orders.FirstOrDefault(o => o["id"]!.ToString() == orderId);
+        if (order == null || (string)order["status"] != "open")
+            return Ok(new JsonObject { ["errors"] = new JsonObject { ["error"] = "Order " + orderId + " cannot be canceled" } });
+        order["status"] = "canceled";
+        return Ok(new JsonObject { ["order"] = new JsonObject { ["id"] = (int)order["id"], ["status"] = "ok" } });
+    }
+
+    private HttpResponseData History(AccountState account, IReadOnlyDictionary<string, string> q)
+    {
+        IEnumerable<JsonObject> events = account.History;
+        if (q.TryGetValue("type", out var type))
+            events = events.Where(e => (string)e["type"] == type);
+        if (q.TryGetValue("start", out var start))
+            events = events.Where(e => DateTime.Parse((string)e["date"]!, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal).Date >= DateTime.Parse(start, CultureInfo.InvariantCulture).Date);
+        if (q.TryGetValue("end", out var end))
+            events = events.Where(e => DateTime.Parse((string)e["date"]!, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal).Date <= DateTime.Parse(end, CultureInfo.InvariantCulture).Date);
+        var limit = q.TryGetValue("limit", out var l) ? int.Parse(l, CultureInfo.InvariantCulture) : 25;
+        var page = q.TryGetValue("page", out var pg) ? int.Parse(pg, CultureInfo.InvariantCulture) : 1;
+        var slice = events.Skip((page - 1) * limit).Take(limit).ToList();
+        return Ok(new JsonObject
+        {
+            ["history"] = slice.Count == 0 ? "null" : new JsonObject { ["event"] = List(slice.Select(e => e.DeepClone())) }
+        });
+    }
+
+    private HttpResponseData Lookup(IReadOnlyDictionary<string, string> q)
+    {
+        var query = q.GetValueOrDefault("q") ?? string.Empty;
+        var types = q.GetValueOrDefault("types")?.Split(',', StringSplitOptions.RemoveEmptyEntries);
+        var exchanges = q.GetValueOrDefault("exchanges")?.Split(',', StringSplitOptions.RemoveEmptyEntries);
+        var found = securities.Where(s => s.Symbol.StartsWith(query, StringComparison.OrdinalIgnoreCase)
+                                          && (types == null || types.Length == 0 || types.Contains(s.Type))
+                                          && (exchanges == null || exchanges.Length == 0 || exchanges.Contains(s.Exchange))).ToList();
+        return Ok(new JsonObject
+        {
+            ["securities"] = found.Count == 0 ? "null" : new JsonObject
+            {
+                ["security"] = List(found.Select(s => (JsonNode)new JsonObject
+                {
+                    ["symbol"] = s.Symbol,
+                    ["exchange"] = s.Exchange,
+                    ["type"] = s.Type,
+                    ["description"] = s.Description
+                }))
+            }
+        });
+    }
+
+    private HttpResponseData Quotes(string[] symbols)
+    {
+        var list = new List<JsonNode>();
+        foreach (var symbol in symbols)
+        {
+            if (!securities.Any(s => s.Symbol == symbol) && !options.Any(o => o.Symbol == symbol))
+                continue;
+            trades.TryGetValue(symbol, out var ticks);
+            ticks ??= new List<TradeTick>();
+            var day = ticks.Count > 0 ? ticks[^1].Time.Date : DateTime.MinValue;
+            var today = ticks.Where(t => t.Time.Date == day).ToList();
+            var before = ticks.LastOrDefault(t => t.Time.Date < day);
+            var quote = new JsonObject
+            {
+                ["symbol"] = symbol,
+                ["last"] = ticks.Count > 0 ? ticks[^1].Price : null,
+                ["last_volume"] = ticks.Count > 0 ? ticks[^1].Size : 0,
+                ["trade_date"] = ticks.Count > 0 ? Ms(ticks[^1].Time) : 0,
+                ["open"] = today.Count > 0 ? today[0].Price : null,
+                ["high"] = today.Count > 0 ? today.Max(t => t.Price) : null,
+                ["low"] = today.Count > 0 ? today.Min(t => t.Price) : null,
+                ["prevclose"] = before != null ? before.Price : null,
+                ["volume"] = today.Sum(t => t.Size),
+                ["open_interest"] = 0
+            };
+            if (quotes.TryGetValue(symbol, out var bbo))
+            {
+                quote["bid"] = bbo.Bid;
+                quote["bidsize"] = bbo.BidSize;
+                quote["bid_date"] = Ms(bbo.Time);
+                quote["ask"] = bbo.Ask;
+                quote["asksize"] = bbo.AskSize;
+                quote["ask_date"] = Ms(bbo.Time);
+            }
+            else
+            {
+                quote["bid"] = null;
+                quote["ask"] = null;
+            }
+            list.Add(quote);
+        }
+        return Ok(new JsonObject { ["quotes"] = list.Count == 0 ? "null" : new JsonObject { ["quote"] = List(list) } });
+    }
+
+    private HttpResponseData TimeSales(IReadOnlyDictionary<string, string> q)
+    {
+        if (!Intervals.TryGetValue(q["interval"], out var interval))
+            return Fault(400, "Invalid interval " + q["interval"], "request.invalid");
+        var start = ExchangeToUtc(q["start"]);
+        var end = ExchangeToUtc(q["end"]);
+        trades.TryGetValue(q["symbol"], out var ticks);
+        var inRange = (ticks ?? new List<TradeTick>()).Where(t => t.Time >= start && t.Time <= end).ToList();
+        IEnumerable<JsonNode> data = interval == TimeSpan.Zero
+            ? inRange.Select(t => (JsonNode)new JsonObject { ["timestamp"] = Ms(t.Time), ["price"] = t.Price, ["volume"] = t.Size })
+            : inRange.GroupBy(t => new DateTime(t.Time.Ticks - t.Time.Ticks % interval.Ticks, DateTimeKind.Utc))
+                .Select(g => (JsonNode)Bar(g.ToList(), new JsonObject { ["timestamp"] = Ms(g.Key) }));
+        var items = data.ToList();
+        return Ok(new JsonObject { ["series"] = items.Count == 0 ? "null" : new JsonObject { ["data"] = List(items) } });
+    }
+
+    private HttpResponseData DailyHistory(IReadOnlyDictionary<string, string> q)
+    {
+        if (!HistoryIntervals.TryGetValue(q["interval"], out var grouping))
+            return Fault(400, "Invalid interval " + q["interval"], "request.invalid");
+        var start = DateTime.ParseExact(q["start"], "yyyy-MM-dd", CultureInfo.InvariantCulture);
+        var end = DateTime.ParseExact(q["end"], "yyyy-MM-dd", CultureInfo.InvariantCulture);
+        trades.TryGetValue(q["symbol"], out var ticks);
+        var items = (ticks ?? new List<TradeTick>())
+            .Where(t => t.Time.Date >= start && t.Time.Date <= end)
+            .GroupBy(t => grouping switch
+            {
+                "week" => t.Time.Date.AddDays(-(((int)t.Time.DayOfWeek + 6) % 7)),
+                "month" => new DateTime(t.Time.Year, t.Time.Month, 1),
+                _ => t.Time.Date
+            })
+            .Select(g => (JsonNode)Bar(g.ToList(), new JsonObject { ["date"] = g.Key.ToString("yyyy-MM-dd") }))
+            .ToList();
+        return Ok(new JsonObject { ["history"] = items.Count == 0 ? "null" : new JsonObject { ["day"] = List(items) } });
+    }
+
+    private static JsonObject Bar(List<TradeTick> ticks, JsonObject bar)
+    {
+        bar["open"] = ticks[0].Price;
+        bar["high"] = ticks.Max(t => t.Price);
+        bar["low"] = ticks.Min(t => t.Price);
+        bar["close"] = ticks[^1].Price;
+        bar["price"] = ticks[^1].Price;
+        bar["volume"] = ticks.Sum(t => t.Size);
+        return bar;
+    }
+
+    private static DateTime ExchangeToUtc(string text) =>
+        TimeZoneInfo.ConvertTimeToUtc(DateTime.ParseExact(text, "yyyy-MM-dd HH:mm", CultureInfo.InvariantCulture), Exchange);
+
+    private static long Ms(DateTime utc) => new DateTimeOffset(DateTime.SpecifyKind(utc, DateTimeKind.Utc)).ToUnixTimeMilliseconds();
+
+    /// <summary>A list of one as the bare item, as the brokerage sends it.</summary>
+    private static JsonNode List(IEnumerable<JsonNode> items)
+    {
+        var list = items.ToList();
+        return list.Count == 1 ? list[0] : new JsonArray(list.ToArray());
+    }
+
+    private static HttpResponseData Ok(JsonObject body) => new(200, body.ToJsonString());
+
+    private static HttpResponseData Fault(int status, string text, string code) =>
+        new(status, new JsonObject { ["fault"] = new JsonObject { ["faultstring"] = text, ["detail"] = new JsonObject { ["errorcode"] = code } } }.ToJsonString());
+}

@@ -1,0 +1,207 @@
+// Stands in for the broker's trading workstation / gateway: a socket server on 127.0.0.1 speaking the framed protocol
+// of stubs/IBApi (4-byte big-endian length, '\0'-separated fields, first the message name). It holds a list of
+// instruments, answers contract searches from it, streams quotes for subscribed contracts, builds daily bars and
+// keeps orders.
+using System.Buffers.Binary;
+using System.Collections.Concurrent;
+using System.Globalization;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+
+namespace IBGatewayServer;
+
+public sealed record Instrument(int ConId, string Symbol, string SecType, string Exchange, string Currency, double Price, double MinTick,
+    string LongName, string Multiplier = "");
+
+public sealed class GatewayServer : IDisposable
+{
+    private static readonly CultureInfo Inv = CultureInfo.InvariantCulture;
+    private readonly TcpListener listener = new(IPAddress.Loopback, 0);
+    private readonly CancellationTokenSource cts = new();
+    private int nextOrderId = 1;
+
+    public List<Instrument> Instruments { get; } = new()
+    {
+        new(265598, "AAPL", "STK", "SMART", "USD", 190.25, 0.01, "APPLE INC"),
+        new(272093, "MSFT", "STK", "SMART", "USD", 410.50, 0.01, "MICROSOFT CORP"),
+        new(12087792, "EUR", "CASH", "IDEALPRO", "USD", 1.0850, 0.00005, "European Monetary Union Euro"),
+    };
+    public string Accounts { get; set; } = "DU100001,DU100002";
+    /// <summary>Portfolio lines sent on an account-updates subscription: account, instrument, exchange, position, average cost.</summary>
+    public List<(string Account, Instrument Instrument, string Exchange, decimal Position, double AverageCost)> Portfolio { get; } = new();
+    public ConcurrentDictionary<int, string> OrderStates { get; } = new();
+    /// <summary>Client ids of every handshake seen, in order.</summary>
+    public ConcurrentQueue<int> ClientIds { get; } = new();
+    /// <summary>Names of all messages received, in order.</summary>
+    public ConcurrentQueue<string> Received { get; } = new();
+
+    public int Port => ((IPEndPoint)listener.LocalEndpoint).Port;
+
+    public GatewayServer()
+    {
+        listener.Start();
+        _ = AcceptLoop();
+    }
+
+    private async Task AcceptLoop()
+    {
+        while (!cts.IsCancellationRequested)
+        {
+            TcpClient client;
+            try { client = await listener.AcceptTcpClientAsync(cts.Token); }
+            catch { return; }
+            _ = Task.Run(() => Serve(client));
+        }
+    }
+
+    private void Serve(TcpClient client)
+    {
+        using var _ = client;
+        var stream = client.GetStream();
+        var sendLock = new object();
+        void Send(params object[] fields)
+        {
+            var body = Encoding.UTF8.GetBytes(string.Join('\0', fields.Select(f => f is IFormattable x ? x.ToString(null, Inv) : f?.ToString() ?? "")));
+            var frame = new byte[4 + body.Length];
+            BinaryPrimitives.WriteInt32BigEndian(frame, body.Length);
+            body.CopyTo(frame, 4);
+            lock (sendLock) stream.Write(frame);
+        }
+        try
+        {
+            while (true)
+            {
+                var f = Read(stream);
+                if (f == null) return;
+                Received.Enqueue(f[0]);
+                Handle(f, Send);
+            }
+        }
+        catch (IOException) { }
+        catch (ObjectDisposedException) { }
+    }
+
+    private void Handle(string[] f, Action<object[]> send)
+    {
+        void Send(params object[] x) => send(x);
+        switch (f[0])
+        {
+            case "connect":
+                ClientIds.Enqueue(int.Parse(f[2], Inv));
+                Send("serverInfo", 1, DateTime.UtcNow.ToString("yyyyMMdd HH:mm:ss", Inv) + " UTC");
+                Send("nextValidId", nextOrderId);
+                Send("managedAccounts", Accounts);
+                break;
+            case "reqCurrentTime":
+                Send("currentTime", DateTimeOffset.UtcNow.ToUnixTimeSeconds());
+                break;
+            case "reqAccountUpdates":
+                if (f[1] != "1") break;
+                foreach (var l in Portfolio.Where(l => l.Account == f[2]))
+                {
+                    var i = l.Instrument;
+                    Send("updatePortfolio", i.ConId, i.Symbol, i.SecType, "", 0, "", i.Multiplier, l.Exchange, "", i.Currency, i.Symbol, i.Symbol,
+                        l.Position, i.Price, (double)l.Position * i.Price, l.AverageCost, ((double)l.Position) * (i.Price - l.AverageCost), 0, l.Account);
+                }
+                break;
+            case "reqIds":
+                Send("nextValidId", nextOrderId);
+                break;
+            case "reqContractDetails":
+            {
+                int reqId = int.Parse(f[1], Inv);
+                var found = Match(f, 2).ToList();
+                if (found.Count == 0)
+                {
+                    Send("error", reqId, 200, "No security definition has been found for the request", "");
+                    break;
+                }
+                foreach (var i in found)
+                    Send("contractDetails", reqId, i.ConId, i.Symbol, i.SecType, "", 0, "", i.Multiplier, i.Exchange, "", i.Currency, i.Symbol,
+                        i.Symbol, i.Symbol, i.MinTick, i.LongName, "US/Eastern");
+                Send("contractDetailsEnd", reqId);
+                break;
+            }
+            case "reqMktData":
+            {
+                int id = int.Parse(f[1], Inv);
+                var i = Match(f, 2).FirstOrDefault();
+                if (i == null) { Send("error", id, 200, "No security definition has been found for the request", ""); break; }
+                Send("tickPrice", id, 1, i.Price - i.MinTick);
+                Send("tickSize", id, 0, 100);
+                Send("tickPrice", id, 2, i.Price + i.MinTick);
+                Send("tickSize", id, 3, 200);
+                Send("tickPrice", id, 4, i.Price);
+                Send("tickSize", id, 5, 10);
+                break;
+            }
+            case "reqHistoricalData":
+            {
+                int id = int.Parse(f[1], Inv);
+                var i = Match(f, 2).FirstOrDefault();
+                if (i == null) { Send("error", id, 162, "Historical Market Data Service error message:No market data permissions", ""); break; }
+                string end = f[14];
+                var endDay = string.IsNullOrEmpty(end) ? DateTime.UtcNow.Date : DateTime.ParseExact(end[..8], "yyyyMMdd", Inv);
+                int days = int.Parse(f[15].Split(' ')[0], Inv);
+                var first = endDay.AddDays(-days + 1);
+                for (int d = 0; d < days; d++)
+                {
+                    var day = first.AddDays(d);
+                    double open = i.Price + d * i.MinTick * 10, close = open + i.MinTick * 5;
+                    Send("historicalData", id, day.ToString("yyyyMMdd", Inv), open, close + i.MinTick * 3, open - i.MinTick * 3, close, 1000 + d, 50 + d, (open + close) / 2);
+                }
+                Send("historicalDataEnd", id, first.ToString("yyyyMMdd", Inv), endDay.ToString("yyyyMMdd", Inv));
+                break;
+            }
+            case "placeOrder":
+            {
+                int id = int.Parse(f[1], Inv);
+                OrderStates[id] = "Submitted";
+                nextOrderId = Math.Max(nextOrderId, id + 1);
+                Send("orderStatus", id, "Submitted", 0, f[15], 0, 1000 + id, 0, 0, 0, "", 0);
+                break;
+            }
+            case "cancelOrder":
+            {
+                int id = int.Parse(f[1], Inv);
+                if (!OrderStates.ContainsKey(id)) { Send("error", id, 10147, "OrderId " + id + " that needs to be cancelled is not found.", ""); break; }
+                OrderStates[id] = "Cancelled";
+                Send("orderStatus", id, "Cancelled", 0, 0, 0, 1000 + id, 0, 0, 0, "", 0);
+                break;
+            }
+        }
+    }
+
+    /// <summary>Instruments fitting the contract fields from index i (conId, symbol, secType, …, exchange at i+7, currency at i+9).</summary>
+    private IEnumerable<Instrument> Match(string[] f, int i)
+    {
+        int conId = int.TryParse(f[i], NumberStyles.Integer, Inv, out var c) ? c : 0;
+        return Instruments.Where(x => (conId == 0 || x.ConId == conId)
+            && (f[i + 1] == "" || string.Equals(x.Symbol, f[i + 1], StringComparison.OrdinalIgnoreCase))
+            && (f[i + 2] == "" || x.SecType == f[i + 2])
+            && (f[i + 9] == "" || x.Currency == f[i + 9]));
+    }
+
+    private static string[] Read(Stream s)
+    {
+        var head = new byte[4];
+        if (!Fill(s, head)) return null;
+        var body = new byte[BinaryPrimitives.ReadInt32BigEndian(head)];
+        if (!Fill(s, body)) return null;
+        return Encoding.UTF8.GetString(body).Split('\0');
+    }
+
+    private static bool Fill(Stream s, byte[] b)
+    {
+        int r = 0;
+        while (r < b.Length) { int n = s.Read(b, r, b.Length - r); if (n <= 0) return false; r += n; }
+        return true;
+    }
+
+    public void Dispose()
+    {
+        cts.Cancel();
+        listener.Stop();
+    }
+}

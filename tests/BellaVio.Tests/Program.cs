@@ -1,0 +1,21 @@
+using TradingPlatform.BusinessLayer;
+
+namespace BellaVio.Tests;
+
+/// <summary>
+/// Run as a program (<c>dotnet BellaVio.Tests.dll</c>), this assembly starts as the program does: it loads the core
+/// and the parts of its folder (051 among them) and lists their connections. The guard of a vendor that stops there
+/// ends it with code 0 before "Listed" is written.
+/// </summary>
+internal static class Program
+{
+    public const string ListedText = "Listed:";
+
+    public static int Main()
+    {
+        Core.Instance.Initialize();
+        var names = Core.Instance.Connections.ConnectionsInfo.Select(info => info.VendorName);
+        Console.WriteLine($"{ListedText} {string.Join(", ", names)}");
+        return 2;
+    }
+}

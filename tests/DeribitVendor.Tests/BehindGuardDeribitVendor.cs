@@ -1,0 +1,69 @@
+using 냎;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace DeribitVendor.Tests;
+
+/// <summary>
+/// The part's DeribitVendor behind its integrity guard. DeribitVendor's static constructor checks the Authenticode
+/// signature of the core's and its own file and ends the process when they are not signed, as in this build, and its
+/// demo and live addresses are hidden strings. This vendor does what DeribitVendor.Connect does after the guard: reads
+/// the client id and secret, builds the part's inner vendor 냎냦 over its signed client 냎냃 (at the address of a
+/// setting) and forwards to it, its messages pushed to the core.
+/// </summary>
+public sealed class BehindGuardDeribitVendor : Vendor
+{
+    public const string VENDOR_NAME = "Deribit (behind its guard)";
+    private const string ID = "Client id", SECRET = "Client secret", URL = "Address";
+
+    private DeribitVendorBase vendor;
+
+    public static VendorMetaData GetVendorMetaData() => new()
+    {
+        VendorName = VENDOR_NAME,
+        GetDefaultConnections = () => new List<ConnectionInfo> { CreateDefaultConnectionInfo(typeof(BehindGuardDeribitVendor).Assembly, VENDOR_NAME, VENDOR_NAME, string.Empty) },
+        GetConnectionParameters = () => new List<SettingItem>
+        {
+            new SettingItemString(ID, string.Empty), new SettingItemPassword(SECRET, new PasswordHolder(string.Empty)), new SettingItemString(URL, string.Empty)
+        }
+    };
+
+    public static Connection CreateConnection(string url, string id, string secret)
+    {
+        var info = GetVendorMetaData().GetDefaultConnections()[0];
+        info.Name = $"{VENDOR_NAME} {Guid.NewGuid():N}";
+        info.Settings = new List<SettingItem>
+        {
+            new SettingItemString(ID, id), new SettingItemPassword(SECRET, new PasswordHolder(secret)), new SettingItemString(URL, url)
+        };
+        return Core.Instance.Connections.CreateConnection(info);
+    }
+
+    public override ConnectionResult Connect(ConnectRequestParameters parameters)
+    {
+        var settings = parameters.ConnectionSettings;
+        var secret = (settings.GetItemByPath(SECRET)?.Value as PasswordHolder)?.Password;
+        vendor = new 냎냦(new 냎냃(settings.GetValue<string>(new[] { URL }), settings.GetValue<string>(new[] { ID }), secret));
+        vendor.MessageReceived += PushMessage;
+        return vendor.Connect(parameters);
+    }
+
+    public override void OnConnected(CancellationToken token) => vendor?.OnConnected(token);
+    public override void Disconnect() => vendor?.Disconnect();
+    public override PingResult Ping() => vendor.Ping();
+    public override IList<MessageRule> GetRules(CancellationToken token) => vendor.GetRules(token);
+    public override IList<MessageSymbol> GetSymbols(CancellationToken token) => vendor.GetSymbols(token);
+    public override MessageSymbolTypes GetSymbolTypes(CancellationToken token) => vendor.GetSymbolTypes(token);
+    public override IList<MessageAsset> GetAssets(CancellationToken token) => vendor.GetAssets(token);
+    public override IList<MessageExchange> GetExchanges(CancellationToken token) => vendor.GetExchanges(token);
+    public override bool AllowNonFixedList => true;
+    public override IList<MessageSymbolInfo> GetFutureContracts(GetFutureContractsRequestParameters p) => vendor.GetFutureContracts(p);
+    public override IList<MessageOptionSerie> GetOptionSeries(GetOptionSeriesRequestParameters p) => vendor.GetOptionSeries(p);
+    public override IList<MessageSymbolInfo> GetStrikes(GetStrikesRequestParameters p) => vendor.GetStrikes(p);
+    public override MessageSymbol GetNonFixedSymbol(GetSymbolRequestParameters p) => vendor.GetNonFixedSymbol(p);
+    public override IList<MessageSymbolInfo> SearchSymbols(SearchSymbolsRequestParameters p) => vendor.SearchSymbols(p);
+    public override void SubscribeSymbol(SubscribeQuotesParameters p) => vendor.SubscribeSymbol(p);
+    public override void UnSubscribeSymbol(SubscribeQuotesParameters p) => vendor.UnSubscribeSymbol(p);
+    public override HistoryMetadata GetHistoryMetadata(CancellationToken token) => vendor?.GetHistoryMetadata(token);
+    public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters p) => vendor.LoadHistory(p);
+}

@@ -1,0 +1,109 @@
+using TradingPlatform.BusinessLayer;
+
+namespace DxFeedVendor.Tests;
+
+[Collection(DxFeedCollection.Name)]
+public sealed class DxFeedVendorTests
+{
+    private readonly DxFeedFixture fixture;
+
+    public DxFeedVendorTests(DxFeedFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    [Fact]
+    public void Connects_ListsTheFuturesRootAndContractsWithTheirSessions()
+    {
+        var symbols = fixture.Connection.BusinessObjects.Symbols;
+        var front = symbols.Single(s => s.Id == DxFeedFixture.Front);
+        Assert.Equal(SymbolType.Futures, front.SymbolType);
+        Assert.Equal("E-mini S&P 500 Mar 2025", front.Description);
+        Assert.Contains(symbols, s => s.Id == "/ESM25:XCME");
+        Assert.Contains(symbols, s => s.Id == "/ES:XCME");
+    }
+
+    [Fact]
+    public void WrongPasswordIsRefusedWithTheServersReason()
+    {
+        var refused = BehindGuardDxFeedVendor.CreateConnection(fixture.Server.TokenUrl, fixture.Server.FeedAddress, DxFeedFixture.Login, "other").Connect();
+        Assert.False(refused.Success);
+        Assert.Contains("Invalid login or password", refused.Message);
+
+        var noEndpoint = BehindGuardDxFeedVendor.CreateConnection(string.Empty, fixture.Server.FeedAddress, DxFeedFixture.Login, DxFeedFixture.Password).Connect();
+        Assert.False(noEndpoint.Success);
+        Assert.Contains("Authorization endpoint is missing", noEndpoint.Message);
+    }
+
+    [Fact]
+    public void SubscribedSymbolReceivesQuotesAndTradesFromTheFeed()
+    {
+        var front = fixture.Connection.BusinessObjects.GetSymbol(DxFeedFixture.Front);
+        Quote quote = null;
+        Last last = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        LastHandler onLast = (_, l) => last = l;
+        front.NewQuote += onQuote;
+        front.NewLast += onLast;
+        try
+        {
+            var baseSymbol = "/ESH25:XCME";
+            fixture.WaitFor(() => fixture.Server.SubscribersOf("Quote", baseSymbol) > 0 && fixture.Server.SubscribersOf("TimeAndSale", baseSymbol) > 0, "the quote and trade subscriptions");
+            var now = DateTime.UtcNow;
+            fixture.Server.PublishQuote(baseSymbol, 5000, 3, 5000.25, 4, now);
+            fixture.Server.PublishTimeAndSale(baseSymbol, 5000.25, 2, "Buy", now);
+            fixture.WaitFor(() => quote != null && last != null, "the quote and the trade");
+
+            Assert.Equal((5000d, 3d, 5000.25, 4d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+            Assert.Equal((5000.25, 2d, AggressorFlag.Buy), (last.Price, last.Size, last.AggressorFlag));
+        }
+        finally
+        {
+            front.NewQuote -= onQuote;
+            front.NewLast -= onLast;
+        }
+    }
+
+    [Fact]
+    public void LoadsMinuteBarsAndTicksFromTheHistoryService()
+    {
+        var front = fixture.Connection.BusinessObjects.GetSymbol(DxFeedFixture.Front);
+        var from = DxFeedFixture.HistoryStart;
+
+        var bars = front.GetHistory(Period.MIN1, from, from.AddMinutes(3)).Cast<HistoryItemBar>().ToArray();
+        Assert.Equal(3, bars.Length);
+        Assert.Equal((from.AddMinutes(1), 5001d, 5003d, 5002d, 101d), (bars[1].TimeLeft, bars[1].Open, bars[1].High, bars[1].Close, bars[1].Volume));
+
+        var ticks = front.GetHistory(new HistoryRequestParameters
+        {
+            Symbol = front,
+            Aggregation = new HistoryAggregationTick(HistoryType.Last),
+            FromTime = from,
+            ToTime = from.AddMinutes(1)
+        }).Cast<HistoryItemLast>().ToArray();
+        Assert.Equal(new[] { 5000.25, 5000.5 }, ticks.Select(t => t.Price).ToArray());
+        Assert.Equal((from.AddSeconds(9), AggressorFlag.Sell), (ticks[1].TimeLeft, ticks[1].AggressorFlag));
+    }
+
+    [Fact]
+    public void UnsubscribingKeepsTheFeedWhileAnotherKindIsTaken_ThenReleasesIt()
+    {
+        const string id = "/ESM25:XCME";
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol(id);
+        Last last = null;
+        QuoteHandler onQuote = (_, _) => { };
+        LastHandler onLast = (_, l) => last = l;
+        symbol.NewQuote += onQuote;
+        symbol.NewLast += onLast;
+        fixture.WaitFor(() => fixture.Server.SubscribersOf("Quote", id) > 0 && fixture.Server.SubscribersOf("TimeAndSale", id) > 0, "the subscriptions");
+
+        symbol.NewQuote -= onQuote;
+        fixture.Server.PublishTimeAndSale(id, 5010, 1, "Sell", DateTime.UtcNow);
+        fixture.WaitFor(() => last != null, "a trade after the quote unsubscription");
+        Assert.Equal(AggressorFlag.Sell, last.AggressorFlag);
+
+        symbol.NewLast -= onLast;
+        fixture.WaitFor(() => fixture.Server.SubscribersOf("Quote", id) == 0 && fixture.Server.SubscribersOf("TimeAndSale", id) == 0
+            && fixture.Server.SubscribersOf("Trade", id) == 0, "the feed released");
+    }
+}

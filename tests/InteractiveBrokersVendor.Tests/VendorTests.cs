@@ -1,0 +1,91 @@
+using System.Collections.Concurrent;
+using IBGatewayServer;
+using TradingPlatform.BusinessLayer;
+
+namespace InteractiveBrokersVendor.Tests;
+
+/// <summary>The "IB Smart only" vendor as the program joins it: the core lists it, creates it and drives it.</summary>
+public sealed class VendorTests : IDisposable
+{
+    private readonly GatewayServer server = new();
+    private Connection connection;
+
+    private Connection Connect(int port)
+    {
+        Core.Instance.Initialize();
+        var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "IB Smart only");
+        info.Settings = new List<SettingItem> { new SettingItemString("Host", "127.0.0.1"), new SettingItemInteger("Port", port) };
+        connection = Core.Instance.Connections.CreateConnection(info);
+        return connection;
+    }
+
+    [Fact]
+    public void Connect_LoadsAccounts_SearchGivesSmartStocks_SymbolOffersDestinations()
+    {
+        var result = Connect(server.Port).Connect();
+        Assert.True(result.Success, result.Message);
+        Assert.Equal(new[] { "DU100001", "DU100002" }, connection.BusinessObjects.Accounts.Select(a => a.Id).OrderBy(x => x));
+
+        var found = connection.SearchSymbols(new SearchSymbolsRequestParameters { FilterName = "AAPL" });
+        var symbol = Assert.Single(found);
+        Assert.Equal("APPLE INC", symbol.Description);
+        Assert.Equal(SymbolType.Equities, symbol.SymbolType);
+
+        var vendor = (SmartOnlyInteractiveBrokersVendor)connection.Vendor;
+        Assert.NotNull(connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = symbol.Id }));
+        Assert.Equal(new[] { "SMART" }, vendor.GetAllDestinations(symbol.Id));
+    }
+
+    [Fact]
+    public void Subscribe_DeliversQuotesAndLast_HistoryGivesDailyBars()
+    {
+        Assert.True(Connect(server.Port).Connect().Success);
+        var symbol = connection.SearchSymbols(new SearchSymbolsRequestParameters { FilterName = "EUR" }).Single();
+        symbol = connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = symbol.Id });
+
+        var quotes = new BlockingCollection<Quote>();
+        var lasts = new BlockingCollection<Last>();
+        symbol.NewQuote += (_, q) => quotes.Add(q);
+        symbol.NewLast += (_, l) => lasts.Add(l);
+        Assert.True(quotes.TryTake(out var quote, 5000));
+        Assert.Equal(1.08495, quote.Bid, 5);
+        Assert.Equal(1.08505, quote.Ask, 5);
+        Assert.True(lasts.TryTake(out var last, 5000));
+        Assert.Equal(1.085, last.Price, 5);
+
+        var to = new DateTime(2026, 1, 5, 0, 0, 0, DateTimeKind.Utc);
+        var items = connection.Vendor.LoadHistory(new HistoryRequestParameters { SymbolId = symbol.Id, FromTime = to.AddDays(-4), ToTime = to });
+        Assert.Equal(4, items.Count);
+        Assert.Equal(to.Ticks, items[^1].TicksLeft);
+    }
+
+    [Fact]
+    public void PortfolioLotsOnSeveralExchanges_JoinIntoOneSmartPosition()
+    {
+        var aapl = server.Instruments[0];
+        server.Portfolio.Add(("DU100001", aapl, "NASDAQ", 10, 100));
+        server.Portfolio.Add(("DU100001", aapl, "ARCA", 30, 120));
+        Assert.True(Connect(server.Port).Connect().Success);
+
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 40), 5000));
+        var position = Assert.Single(connection.BusinessObjects.Positions);
+        Assert.Equal("DU100001-AAPL|STK|USD|265598|SMART", position.Id);
+        Assert.Equal(Side.Buy, position.Side);
+        Assert.Equal(115, position.OpenPrice, 6);
+    }
+
+    [Fact]
+    public void Connect_NoGatewayListening_Fails()
+    {
+        var port = server.Port;
+        server.Dispose();
+        var result = Connect(port).Connect();
+        Assert.False(result.Success);
+    }
+
+    public void Dispose()
+    {
+        connection?.Disconnect();
+        server.Dispose();
+    }
+}

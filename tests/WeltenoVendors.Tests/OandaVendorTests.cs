@@ -1,0 +1,168 @@
+using OandaServer;
+using OandaV20Vendor.OandaAPIWrapper;
+using TradingPlatform.BusinessLayer;
+using static OandaServer.OandaTestServer;
+
+namespace WeltenoVendors.Tests;
+
+/// <summary>
+/// The replacement broker (one netting account, EUR/USD and gold) and one connection of the vendor behind its licence
+/// check; Credentials' practice addresses point at the server.
+/// </summary>
+public sealed class OandaFixture : IDisposable
+{
+    public const string Token = "oanda-token";
+    public const string AccountId = "101-001-100-001";
+    public static readonly DateTime Hour = new(2024, 3, 4, 10, 0, 0, DateTimeKind.Utc);
+
+    public OandaTestServer Server { get; } = new(Token);
+    public Connection Connection { get; }
+
+    public OandaFixture()
+    {
+        Server.AddAccount(AccountId, "USD", 10_000);
+        Server.AddInstrument("EUR_USD", "EUR/USD", "CURRENCY", 5);
+        Server.AddInstrument("XAU_USD", "Gold", "METAL", 3);
+        Server.AddInstrument("GBP_USD", "GBP/USD", "CURRENCY", 5);
+        Server.AddCandles("EUR_USD", "H1", new Candle(Hour, 1.0850, 1.0870, 1.0840, 1.0860, 120), new Candle(Hour.AddHours(1), 1.0860, 1.0880, 1.0855, 1.0875, 95));
+        Credentials.PracticeRestUri = Server.Url;
+        Credentials.PracticeStreamingUri = Server.Url;
+
+        Core.Instance.Initialize();
+        Connection = BehindLicenceOandaVendor.CreateConnection(Token);
+        var result = Connection.Connect();
+        Assert.True(result.Success, result.Message);
+    }
+
+    /// <summary>A symbol by its instrument id (its name is the instrument's display name).</summary>
+    public Symbol Symbol(string id) => Connection.BusinessObjects.Symbols.Single(s => s.Id == id);
+
+    public static void WaitFor(Func<bool> condition, string what)
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+
+    public void Dispose()
+    {
+        Connection.Disconnect();
+        Server.Dispose();
+    }
+}
+
+[CollectionDefinition(Name)]
+public sealed class OandaCollection : ICollectionFixture<OandaFixture>
+{
+    public const string Name = "Oanda";
+}
+
+[Collection(OandaCollection.Name)]
+public sealed class OandaVendorTests
+{
+    private readonly OandaFixture fixture;
+
+    public OandaVendorTests(OandaFixture fixture) => this.fixture = fixture;
+
+    [Fact]
+    public void ConnectIsRefusedByTheMultiAssetLicence()
+    {
+        var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "Oanda");
+        var result = Core.Instance.Connections.CreateConnection(info, null).Connect();
+
+        Assert.False(result.Success);
+        Assert.Contains("multi-asset package", result.Message);
+    }
+
+    [Fact]
+    public void AccountAndInstrumentsLoadOnConnect()
+    {
+        var account = fixture.Connection.BusinessObjects.Accounts.Single();
+        Assert.Equal((OandaFixture.AccountId, 10_000d), (account.Id, account.Balance));
+
+        var eur = fixture.Symbol("EUR_USD");
+        Assert.Equal(0.00001, eur.TickSize, 10);
+        Assert.Equal(SymbolType.Forex, eur.SymbolType);
+        Assert.Equal(3, fixture.Connection.BusinessObjects.Symbols.Length);
+    }
+
+    [Fact]
+    public void StreamedPricesReachTheSubscribedSymbol()
+    {
+        var eur = fixture.Symbol("EUR_USD");
+        var quotes = new List<Quote>();
+        QuoteHandler onQuote = (_, q) => { lock (quotes) quotes.Add(q); };
+        eur.NewQuote += onQuote;
+        try
+        {
+            OandaFixture.WaitFor(() =>
+            {
+                fixture.Server.PublishPrice("EUR_USD", DateTime.UtcNow, 1.08501, 1_000_000, 1.08512, 2_000_000);
+                lock (quotes) return quotes.Any(q => q.Bid == 1.08501);
+            }, "a streamed quote");
+            var quote = quotes.First(q => q.Bid == 1.08501);
+            Assert.Equal(1.08512, quote.Ask);
+        }
+        finally
+        {
+            eur.NewQuote -= onQuote;
+        }
+    }
+
+    [Fact]
+    public void HourBarsLoadFromTheCandles()
+    {
+        var bars = fixture.Symbol("EUR_USD").GetHistory(Period.HOUR1, OandaFixture.Hour, OandaFixture.Hour.AddHours(2)).Cast<HistoryItemBar>().ToArray();
+
+        Assert.Equal(2, bars.Length);
+        Assert.Equal((OandaFixture.Hour, 1.085, 1.087, 1.084, 1.086), (bars[0].TimeLeft, bars[0].Open, bars[0].High, bars[0].Low, bars[0].Close));
+        Assert.Equal(1.0875, bars[1].Close);
+    }
+
+    [Fact]
+    public void LimitOrderIsPlacedAtItsPriceThenCancelled()
+    {
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("EUR_USD"), Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Sell,
+            OrderTypeId = OrderType.Limit, Price = 1.0950, Quantity = 2500, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+
+        var sent = fixture.Server.PendingOrders(OandaFixture.AccountId).Single();
+        Assert.Equal(("LIMIT", "-2500", "1.095", "GTC"), ((string)sent["type"], (string)sent["units"], (string)sent["price"], (string)sent["timeInForce"]));
+        var id = (string)sent["id"];
+        OandaFixture.WaitFor(() => Core.Instance.GetOrderById(id, fixture.Connection.Id) != null, "the order");
+        var order = Core.Instance.GetOrderById(id, fixture.Connection.Id);
+        Assert.Equal((1.095, Side.Sell), (order.Price, order.Side));
+
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order }).Status);
+        Assert.Empty(fixture.Server.PendingOrders(OandaFixture.AccountId));
+        OandaFixture.WaitFor(() => Core.Instance.GetOrderById(id, fixture.Connection.Id) == null, "the order to leave");
+    }
+
+    [Fact]
+    public void MarketBuyFillsAtTheAskAndOpensAPosition()
+    {
+        fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, 2050.10, 100, 2050.60, 100);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("XAU_USD"), Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+            OrderTypeId = OrderType.Market, Quantity = 3, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+
+        OandaFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "XAU_USD"), "the position");
+        var position = fixture.Connection.BusinessObjects.Positions.Single(p => p.Symbol.Id == "XAU_USD");
+        Assert.Equal((2050.6, 3d, Side.Buy), (position.OpenPrice, position.Quantity, position.Side));
+    }
+
+    [Fact]
+    public void MarketOrderWithoutAPriceIsRefusedWithTheBrokersMessage()
+    {
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("GBP_USD"), Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+            OrderTypeId = OrderType.Market, Quantity = 1, TimeInForce = TimeInForce.GTC
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
+        Assert.Contains("market is halted", placed.Message);
+    }
+}
