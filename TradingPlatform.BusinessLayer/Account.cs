@@ -24,6 +24,8 @@ public partial class Account
         this.Id = message.AccountId;
         this.Name = message.AccountName ?? message.AccountId;
         this.Balance = message.Balance;
+        if (message.AccountAdditionalInfo != null)
+            this.AdditionalInfo = new AdditionalInfoCollection(message.AccountAdditionalInfo.ToArray());
         if (message.AssetId != null)
             this.AccountCurrency = this.Connection?.BusinessObjects.GetOrCreateAsset(message.AssetId) ?? new Asset(message.AssetId);
     }

@@ -36,6 +36,7 @@ public partial class BusinessObjects
         if (this.symbols.TryGetValue(message.Id, out var symbol))
         {
             symbol.Update(message);
+            symbol.OnUpdated();
             return symbol;
         }
         return this.symbols.GetOrAdd(message.Id, _ => new Symbol(message, this.connection));
@@ -46,6 +47,7 @@ public partial class BusinessObjects
         if (this.accounts.TryGetValue(message.AccountId, out var account))
         {
             account.Update(message);
+            account.OnUpdated();
             return account;
         }
         return this.accounts.GetOrAdd(message.AccountId, _ => new Account(message, this.connection));

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A table column as filters and row alerts know it: its key, value kind, caption and whether the user added it.</summary>
-public class ColumnBaseInformation
+public partial class ColumnBaseInformation
 {
     public string Key { get; set; }
     public TableBaseType Type { get; set; }

@@ -9,6 +9,8 @@ public enum ConnectionDependencyBehavior
     /// <summary>Depends on the listed connections.</summary>
     NonNull,
     SpecifiedConnections = NonNull,
+    /// <summary>Depends on the listed connections, all of which it needs connected.</summary>
+    AllConnected,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>
@@ -23,7 +25,7 @@ public class ConnectionDependency
     public bool DependsOn(string connectionId) => this.Behavior switch
     {
         ConnectionDependencyBehavior.Total => true,
-        ConnectionDependencyBehavior.NonNull => this.DependentConnectionsIds?.Contains(connectionId) == true,
+        ConnectionDependencyBehavior.NonNull or ConnectionDependencyBehavior.AllConnected => this.DependentConnectionsIds?.Contains(connectionId) == true,
         _ => false,
     };
 }

@@ -28,4 +28,6 @@ public enum ConnectionState
     Offline = Disconnected,
     /// <summary>A listed connection to the production (real) servers, ready to be connected (035's Oanda initial state).</summary>
     Prod = Disconnected,
+    /// <summary>A connection that was lost and not restored (046's connections selector asks before disconnecting it).</summary>
+    Broken = 11,
 }

@@ -19,4 +19,11 @@ public sealed partial class Core
         lock (this.symbolLists)
             this.symbolLists.Add(list);
     }
+
+    /// <summary>Removes the user's symbol lists of this name.</summary>
+    public void RemoveSymbolList(string name)
+    {
+        lock (this.symbolLists)
+            this.symbolLists.RemoveAll(l => l.Name == name);
+    }
 }

@@ -9,4 +9,6 @@ public enum EntityLifecycle
     Remove = Removed,
     Created = Added,
     Deleted = Removed,
+    /// <summary>An entity that can be removed by its user (alert monitors rebuild their conditions for it).</summary>
+    Removable,
 }

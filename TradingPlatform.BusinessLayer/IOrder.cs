@@ -4,6 +4,10 @@ namespace TradingPlatform.BusinessLayer;
 public interface IOrder : ITradingObject
 {
     string Id { get; }
+
+    /// <summary>The connection the order belongs to: its symbol's, else its account's (a working order keeps its own).</summary>
+    string ConnectionId => this.Symbol?.ConnectionId ?? this.Account?.ConnectionId;
+
     Side Side { get; }
     string OrderTypeId { get; }
     OrderType OrderType { get; }

@@ -8,4 +8,7 @@ public enum OrderTypeBehavior
     Stop,
     StopLimit,
     TrailingStop,
+
+    /// <summary>The plain order of one-click panels (no price given): a market order.</summary>
+    Regular = Market,
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A report row: one cell per column, in column order.</summary>
-public class ReportRow
+public partial class ReportRow
 {
     public List<ReportCell> Cells { get; } = new();
 

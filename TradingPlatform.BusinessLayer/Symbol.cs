@@ -93,6 +93,8 @@ public partial class Symbol
         this.DeltaCalculationType = message.DeltaCalculationType;
         this.AllowCalculateRealtimeTrades = message.AllowCalculateRealtimeTrades;
         this.AllowCalculateRealtimeTicks = message.AllowCalculateRealtimeTicks;
+        if (message.SymbolAdditionalInfo != null)
+            this.AdditionalInfo = new AdditionalInfoCollection(message.SymbolAdditionalInfo.ToArray());
         if (message.ProductAssetId != null)
             this.Product = this.Connection?.BusinessObjects.GetOrCreateAsset(message.ProductAssetId) ?? new Asset(message.ProductAssetId);
         if (message.QuotingCurrencyAssetID != null)

@@ -32,4 +32,6 @@ public enum TimeInForce
     ATC = At_Close,
     GTT = GTD,
     UnknownTimeInForce = Default,
+    /// <summary>Until the market crosses the order (never offered by the one-click panels).</summary>
+    GoodTillCrossing = 104,
 }

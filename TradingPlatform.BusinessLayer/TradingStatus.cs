@@ -9,6 +9,8 @@ public enum TradingStatus
     Normal = Allowed,
     Avaliable = Allowed,
     Demo = 2,
+    /// <summary>Trading switched off entirely: panels send nothing and show no message.</summary>
+    StrictlyDisabled = 3,
 }
 
 public sealed partial class Core

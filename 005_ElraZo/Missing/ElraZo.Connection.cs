@@ -1,13 +1,17 @@
 // The vendor's main partial (absent from the repository; written from what the other partials use): the state
 // fields, GetVendorMetaData, Connect and Disconnect. The setting names are this build's own (the part's are in a
-// missing Language table). "Server URL" points the REST client and the market stream at another server; empty, the
-// brokerage's own hosts (sandbox or live by the "Connection" choice).
+// missing Language table). "Server URL" points the REST client and the two streams at another server; empty, the
+// brokerage's own hosts (sandbox or live by the "Connection" choice). Live connections open the market stream (read by
+// ElraZo.9's 낒) and the account stream (read by ElraZo.9's 낿, subscribed to order events); both report errors to 낿.
 using System.Collections.Concurrent;
 using System.Net.Http;
 using System.Net.Http.Headers;
+using System.Text.Json;
 using System.Text.RegularExpressions;
 using ElraZo.RestApi;
 using ElraZo.RestApi.Models.Streaming;
+using ElraZo.WebSocketApi;
+using ElraZo.WebSocketApi.Account;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using Position = ElraZo.RestApi.Models.Account.Position.Position;
@@ -27,6 +31,7 @@ namespace ElraZo
         internal const string LIVE_HOST = "https://api.norbefen.com/";
         internal const string LIVE_STREAM_HOST = "wss://ws.norbefen.com/";
         internal const string MARKET_EVENTS_PATH = "v1/markets/events";
+        internal const string ACCOUNT_EVENTS_PATH = "v1/accounts/events";
 
         /// <summary>The REST client; its BaseAddress is the server's root.</summary>
         private HttpClient 냊낮;
@@ -74,6 +79,9 @@ namespace ElraZo
 
         /// <summary>The market stream socket (live connections).</summary>
         private WebSocket4Net.WebSocket 냛낿;
+
+        /// <summary>The account events socket (live connections).</summary>
+        private WebSocket4Net.WebSocket accountSocket;
 
         private CancellationTokenSource cancellation;
 
@@ -134,13 +142,25 @@ namespace ElraZo
                 try
                 {
                     냊낞 = RestClient.CreateStreamingSession(냊낮, connectRequestParameters.CancellationToken);
-                    var streamUri = string.IsNullOrEmpty(serverUrl)
-                        ? new Uri(new Uri(LIVE_STREAM_HOST), MARKET_EVENTS_PATH)
-                        : new Uri(new UriBuilder(serverUrl) { Scheme = serverUrl.StartsWith("https") ? "wss" : "ws", Path = MARKET_EVENTS_PATH }.Uri.ToString());
-                    냛낿 = new WebSocket4Net.WebSocket(streamUri.ToString());
-                    냛낿.Error += (_, e) => Core.Instance.Loggers.Log(e.Exception);
+                    Uri StreamUri(string path) => string.IsNullOrEmpty(serverUrl)
+                        ? new Uri(new Uri(LIVE_STREAM_HOST), path)
+                        : new Uri(new UriBuilder(serverUrl) { Scheme = serverUrl.StartsWith("https") ? "wss" : "ws", Path = path }.Uri.ToString());
+                    냛낿 = new WebSocket4Net.WebSocket(StreamUri(MARKET_EVENTS_PATH).ToString());
+                    냛낿.Error += 낿;
+                    냛낿.MessageReceived += 낒;
                     냛낿.Opened += (_, _) => 냛냯.Set();
                     냛낿.Open();
+
+                    var accountSession = 냊낮.CreateAccountStreamingSession(connectRequestParameters.CancellationToken);
+                    var socket = accountSocket = new WebSocket4Net.WebSocket(StreamUri(ACCOUNT_EVENTS_PATH).ToString());
+                    socket.Error += 낿;
+                    socket.MessageReceived += 낿;
+                    socket.Opened += (_, _) => socket.Send(JsonSerializer.Serialize(new WebSocketRequestAccountUpdates
+                    {
+                        SessionId = accountSession.Stream.SessionId,
+                        Events = new[] { AccountEventNames.Order }
+                    }));
+                    socket.Open();
                     Task.Run(() =>
                     {
                         try { UpdateStreamingSubscriptions(ct); }
@@ -164,6 +184,8 @@ namespace ElraZo
             cancellation = null;
             try { 냛낿?.Close(); } catch { }
             냛낿 = null;
+            try { accountSocket?.Close(); } catch { }
+            accountSocket = null;
             냊낮?.Dispose();
             냊낮 = null;
             base.Disconnect();

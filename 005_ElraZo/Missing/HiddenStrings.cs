@@ -43,6 +43,35 @@ namespace a
         internal static string 넅() => "{넅}";
         internal static string 넍() => "{넍}";
         internal static string 널() => "{널}";
+        internal static string 낭난() => "{낭난}";
+        internal static string 낭냯() => "{낭냯}";
+        internal static string 냎낓() => "{냎낓}";
+        internal static string 냎낕() => "{냎낕}";
+        internal static string 냎낡() => "{냎낡}";
+        internal static string 냎낢() => "{냎낢}";
+        internal static string 냎났() => "{냎났}";
+        internal static string 냎낲() => "{냎낲}";
+        internal static string 냎낵() => "{냎낵}";
+        internal static string 냎낶() => "{냎낶}";
+        internal static string 냎낻() => "{냎낻}";
+        internal static string 냎낾() => "{냎낾}";
+        internal static string 냎냐() => "{냎냐}";
+        internal static string 냎냜() => "{냎냜}";
+        internal static string 냎냝() => "{냎냝}";
+        internal static string 냎냟() => "{냎냟}";
+        internal static string 냎냧() => "{냎냧}";
+        internal static string 냎냪() => "{냎냪}";
+        internal static string 냎넏() => "{냎넏}";
+        internal static string 냎넑() => "{냎넑}";
+        internal static string 냶냂() => "{냶냂}";
+        internal static string 냶냋() => "{냶냋}";
+        internal static string 냶냐() => "{냶냐}";
+        internal static string 냶냖() => "{냶냖}";
+        internal static string 넌낚() => "{넌낚}";
+        internal static string 넌낣() => "{넌낣}";
+        internal static string 넌낰() => "{넌낰}";
+        internal static string 넌냎() => "{넌냎}";
+        internal static string 넌냯() => "{넌냯}";
     }
 }
 

@@ -3,7 +3,7 @@ namespace TradingPlatform.BusinessLayer.Utils;
 public static partial class CoreMath
 {
     /// <summary>The number of decimals of a value (e.g. 0.25 gives 2), trailing zeros left out.</summary>
-    public static int GetValuePrecision(decimal value)
+    public static int GetValuePrecision(this decimal value)
     {
         value = Math.Abs(value);
         int precision = 0;

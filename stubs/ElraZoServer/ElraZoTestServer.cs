@@ -1,4 +1,8 @@
-// Stands in for: the stock/options brokerage REST API and its market events socket that 005_ElraZo's vendor calls.
+// Stands in for: the stock/options brokerage REST API and its market and account events sockets that 005_ElraZo's
+// vendor calls. A socket session takes the subscription sent on it: the market one its symbols and event filter, the
+// account one its event names; each order change (placed, filled, changed, canceled) goes to the account sessions
+// subscribed to "order" events, and PushQuote/PushTrade stream a quote or a time-and-sales event to the market sessions
+// subscribed to the symbol and that event type.
 // Requests carry "Authorization: Bearer <token>"; another token is answered 401 with a JSON fault. The server keeps
 // securities, option contracts, trades (from which quotes, time and sales, and bars are computed), accounts with cash,
 // orders and positions, and account history. A market order fills at the symbol's last trade price; a limit order
@@ -67,7 +71,65 @@ public sealed class ElraZoTestServer : LocalServer
     /// <summary>The texts received on the market events socket.</summary>
     public List<string> StreamRequests { get; } = new();
 
-    /// <summary>The ids of the streaming sessions handed out.</summary>
+    /// <summary>The name of the market events' type field, and the type value of each kind ("quote", "timesale").</summary>
+    public string MarketEventTypeField { get; set; } = "type";
+    public Dictionary<string, string> MarketEventTypes { get; } = new() { ["quote"] = "quote", ["timesale"] = "timesale" };
+
+    /// <summary>Streams a quote event to the market sessions subscribed to the symbol's quotes.</summary>
+    public void PushQuote(string symbol, double bid, double bidSize, double ask, double askSize, DateTime timeUtc) =>
+        PushMarketEvent("quote", symbol, new JsonObject
+        {
+            ["bid"] = bid, ["bidsz"] = bidSize, ["bidexch"] = "Q", ["biddate"] = Ms(timeUtc).ToString(CultureInfo.InvariantCulture),
+            ["ask"] = ask, ["asksz"] = askSize, ["askexch"] = "Q", ["askdate"] = Ms(timeUtc).ToString(CultureInfo.InvariantCulture)
+        });
+
+    /// <summary>Streams a time-and-sales event (with the symbol's quote at the time) to the sessions subscribed to them.</summary>
+    public void PushTrade(string symbol, double price, double size, DateTime timeUtc)
+    {
+        (double Bid, double BidSize, double Ask, double AskSize, DateTime Time) quote;
+        lock (sync)
+            quotes.TryGetValue(symbol, out quote);
+        PushMarketEvent("timesale", symbol, new JsonObject
+        {
+            ["exch"] = "Q", ["bid"] = quote.Bid, ["ask"] = quote.Ask, ["last"] = price, ["size"] = size,
+            ["date"] = Ms(timeUtc), ["seq"] = 1, ["flag"] = "", ["cancel"] = false, ["correction"] = false, ["session"] = "normal"
+        });
+    }
+
+    private void PushMarketEvent(string kind, string symbol, JsonObject fields)
+    {
+        var type = MarketEventTypes[kind];
+        var message = new JsonObject { [MarketEventTypeField] = type, ["symbol"] = symbol };
+        foreach (var field in fields.ToList())
+        {
+            fields.Remove(field.Key);
+            message[field.Key] = field.Value;
+        }
+        var text = message.ToJsonString();
+        foreach (var session in Sessions.Where(s => s.Path.Contains("markets")))
+            if (session.State.TryGetValue("symbols", out var symbols) && ((string[])symbols).Contains(symbol)
+                && session.State.TryGetValue("filter", out var filter) && ((string[])filter).Contains(type))
+                session.Send(text);
+    }
+
+    /// <summary>Sends an order's state as an "order" event to the account sessions subscribed to them.</summary>
+    private void PushOrderEvent(AccountState account, JsonObject order)
+    {
+        JsonNode Copy(string name) => order[name]?.DeepClone();
+        var text = new JsonObject
+        {
+            ["id"] = Copy("id"), ["event"] = "order", ["status"] = Copy("status"), ["type"] = Copy("type"),
+            ["price"] = Copy("price"), ["stop_price"] = Copy("stop_price"), ["avg_fill_price"] = Copy("avg_fill_price"),
+            ["executed_quantity"] = Copy("exec_quantity"), ["last_fill_quantity"] = Copy("exec_quantity"),
+            ["remaining_quantity"] = Copy("remaining_quantity"), ["transaction_date"] = Copy("transaction_date"),
+            ["create_date"] = Copy("create_date"), ["account"] = account.Number, ["tag"] = Copy("tag")
+        }.ToJsonString();
+        foreach (var session in Sessions.Where(s => s.Path.Contains("accounts")))
+            if (session.State.TryGetValue("events", out var events) && ((string[])events).Contains("order"))
+                session.Send(text);
+    }
+
+    /// <summary>The ids of the market streaming sessions handed out.</summary>
     public List<string> StreamSessions { get; } = new();
 
     public void AddSecurity(string symbol, string exchange, string type, string description)
@@ -146,6 +208,21 @@ public sealed class ElraZoTestServer : LocalServer
     {
         lock (sync)
             StreamRequests.Add(text);
+        try
+        {
+            var request = JsonNode.Parse(text)!;
+            string[] Strings(string name) => request[name]?.AsArray().Select(n => (string)n).ToArray() ?? Array.Empty<string>();
+            if (session.Path.Contains("accounts"))
+                session.State["events"] = Strings("events");
+            else
+            {
+                session.State["symbols"] = Strings("symbols");
+                session.State["filter"] = Strings("filter");
+            }
+        }
+        catch (System.Text.Json.JsonException)
+        {
+        }
     }
 
     protected override HttpResponseData OnHttp(HttpRequestData request)
@@ -264,6 +341,11 @@ public sealed class ElraZoTestServer : LocalServer
                         StreamSessions.Add(session);
                         return Ok(new JsonObject { ["stream"] = new JsonObject { ["url"] = WsUrl("/v1/markets/events"), ["sessionid"] = session } });
                     }
+                    case ("POST", ["v1", "accounts", "events", "session"]):
+                    {
+                        var session = "session-" + nextSession++;
+                        return Ok(new JsonObject { ["stream"] = new JsonObject { ["url"] = WsUrl("/v1/accounts/events"), ["sessionid"] = session } });
+                    }
                 }
             }
             catch (KeyNotFoundException e)
@@ -340,6 +422,7 @@ public sealed class ElraZoTestServer : LocalServer
         var buy = side.StartsWith("buy");
         if (type == "market" || (type == "limit" && !double.IsNaN(last) && (buy ? last <= (double)order["price"] : last >= (double)order["price"])))
             Fill(account, order, symbol, buy ? quantity : -quantity, type == "market" ? last : (double)order["price"]);
+        PushOrderEvent(account, order);
 
         return Ok(new JsonObject { ["order"] = new JsonObject { ["id"] = (int)order["id"], ["status"] = "ok" } });
     }
@@ -390,6 +473,7 @@ public sealed class ElraZoTestServer : LocalServer
             order["price"] = double.Parse(p, CultureInfo.InvariantCulture);
         if (q.TryGetValue("stop", out var s))
             order["stop_price"] = double.Parse(s, CultureInfo.InvariantCulture);
+        PushOrderEvent(account, order);
         return Ok(new JsonObject { ["order"] = new JsonObject { ["id"] = (int)order["id"], ["status"] = "ok" } });
     }
 
@@ -399,6 +483,7 @@ public sealed class ElraZoTestServer : LocalServer
         if (order == null || (string)order["status"] != "open")
             return Ok(new JsonObject { ["errors"] = new JsonObject { ["error"] = "Order " + orderId + " cannot be canceled" } });
         order["status"] = "canceled";
+        PushOrderEvent(account, order);
         return Ok(new JsonObject { ["order"] = new JsonObject { ["id"] = (int)order["id"], ["status"] = "ok" } });
     }
 

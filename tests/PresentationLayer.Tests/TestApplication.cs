@@ -43,9 +43,10 @@ public class TestApplication : DispatchProxy
                     getPlugins.CommandCallback?.Invoke(Plugins);
                     break;
                 case ApplicationCommandOpenPlugin open:
-                    var info = Plugins.OfType<PluginInfo>().First(p => p.Name == open.Name);
-                    lock (Opened)
-                        Opened.Add(info.CreatePlugin());
+                    var info = Plugins.OfType<PluginInfo>().FirstOrDefault(p => p.Name == open.Name);
+                    if (info != null) // other names (menus, dialogs) are only recorded
+                        lock (Opened)
+                            Opened.Add(info.CreatePlugin());
                     break;
             }
             return null;

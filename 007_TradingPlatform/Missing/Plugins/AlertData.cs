@@ -18,6 +18,10 @@ public class AlertData : ITableCustomActionContext, IXElementSerialization
     public bool NeedConfirmTrading { get; set; }
     public List<ColumnBaseInformation> Columns { get; set; } = new();
     public List<ActionWrapper> Actions { get; set; } = new();
+    /// <summary>The filter: groups of ANDed conditions, ORed with each other.</summary>
+    public List<ConditionGroup> Groups { get; set; } = new();
+    /// <summary>The table's values by column, as the filter editors offer them (set by the table that opens the editor).</summary>
+    public System.Collections.Hashtable TableDictionary { get; set; } = new();
     public object CommandSender { get; set; }
 
     /// <summary>Whether the alert stops at ExpiryTime (UTC).</summary>

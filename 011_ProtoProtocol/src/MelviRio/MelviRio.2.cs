@@ -7,13 +7,13 @@ using static TradingPlatform.BusinessLayer.Utils.EnumLocalizator;
 
 namespace MelviRio;
 
-internal class MelviRio : Vendor, IMelviRio
+internal class MelviRioDataVendor : Vendor, IMelviRio
 {
     private DxFeed? dxVendor;
     private readonly AuthInfo authInfo;
     private readonly Environments environment;
 
-    public MelviRio(AuthInfo authInfo, Environments environment)
+    public MelviRioDataVendor(AuthInfo authInfo, Environments environment)
     {
         this.authInfo = authInfo;
         this.environment = environment;

@@ -1,47 +1,37 @@
-using System;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.DataBinding;
-using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions;
 using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
-using TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions;
 
 namespace 낙
 {
-    // The alert monitors' base and factory the AlertsManager creates monitors through (a hidden name, defined nowhere in
-    // the sources). The monitor kinds it would create, and their conditions (AlertCondition), are absent from the
-    // sources too, so the factory refuses: no alert monitor can be created or restored in this build.
-    internal abstract class 낙냵 : BindableEntity, IAlertMonitor
+    // The alert monitors' base under its hidden name, as the AlertsManager and SimpleAlertMonitor call it (defined
+    // nowhere in the sources). Its readable twin is AlertMonitors.AlertMonitorBase, which holds the logic (conditions,
+    // actions, settings, factory); this joins the hidden names to it.
+    internal abstract class 낙냵 : AlertMonitors.AlertMonitorBase
     {
-        internal const string RefusedText = "The alert monitor kinds are not in this build";
+        /// <summary>Creates the monitor of that kind (AlertMonitorBase.Create).</summary>
+        internal static 낙냵 낿(AlertMonitorType type) => (낙냵)Create(type);
 
-        /// <summary>Creates the monitor of that kind (refused: the kinds are absent).</summary>
-        internal static 낙냵 낿(AlertMonitorType type) => throw new NotSupportedException(RefusedText + ": " + type);
-
-        /// <summary>Restores a saved monitor (refused: the kinds are absent).</summary>
-        internal static 낙냵 낿(IList<SettingItem> settings) => throw new NotSupportedException(RefusedText);
+        /// <summary>Restores a saved monitor (AlertMonitorBase.Create); null when the settings carry no type.</summary>
+        internal static 낙냵 낿(IList<SettingItem> settings) => (낙냵)Create(settings);
 
         /// <summary>Applies the parameters the monitor was created or edited with.</summary>
-        internal abstract void 낿(AlertMonitorParameters parameters, EntityLifecycle lifecycle);
+        internal void 낿(AlertMonitorParameters parameters, EntityLifecycle lifecycle) => ApplyParameters(parameters, lifecycle);
 
-        public abstract AlertMonitorType Type { get; }
-        public abstract AlertMonitorStatus Status { get; }
-        public abstract DateTime CreatedAt { get; }
-        public abstract DateTime LastFiredAt { get; }
-        public abstract bool UseCustomDescription { get; }
-        public abstract string Description { get; }
-        public abstract AlertMonitorAfterExecutionAction AfterExecutionAction { get; }
-        public abstract IExpressionContainer ExpressionContainer { get; }
-        public abstract ICustomAction[] Actions { get; }
-        public abstract event EventHandler<AlertMonitorEventArgs> Updated;
-        public abstract void Start();
-        public abstract void Pause();
-        public abstract void Restart();
-        public abstract object Tag { get; }
-        public abstract string Name { get; }
-        public abstract bool NeedConfirmTrading { get; }
-        public abstract string UniqueId { get; }
-        public abstract IList<SettingItem> Settings { get; set; }
-        public abstract void Dispose();
+        /// <summary>The kinds' hook (PriceAlertMonitor_Simple adds its description); the base applies the parameters.</summary>
+        internal virtual void ApplyParameters(AlertMonitorParameters parameters, EntityLifecycle lifecycle) => Apply(parameters, lifecycle);
+    }
+}
+
+namespace TradingPlatform.PresentationLayer.ExpressionAlert.Monitor
+{
+    // The bases the monitor kinds name (absent from the sources): the simple kinds (price, symbol, account) implement
+    // ISimpleAlertMonitor, whose members SimpleAlertMonitor holds; the advanced kind has only the monitor base.
+    internal abstract class AlertMonitorBase : 낙.SimpleAlertMonitor
+    {
+    }
+
+    internal abstract class AdvancedAlertMonitorBase : 낙.낙냵
+    {
     }
 }

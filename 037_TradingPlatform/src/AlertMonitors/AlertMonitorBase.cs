@@ -337,13 +337,15 @@ internal abstract class AlertMonitorBase : BindableEntity, IAlertMonitor
 
     internal static AlertMonitorBase Create(AlertMonitorType type)
     {
-        // Unknown type values fall back to DefaultAlertMonitor rather than failing.
+        // Unknown type values fall back to the advanced monitor rather than failing. The kinds are those of
+        // ExpressionAlert.Monitor (the Touch/Panorama/Permanent/Default kinds named here are absent); a saved monitor
+        // carries its own Type (PRICE, SYMBOL, ACCOUNT), a new one the template's (Price, Symbol, Account).
         AlertMonitorBase monitor = type switch
         {
-            AlertMonitorType.Touch => new TouchAlertMonitor(),
-            AlertMonitorType.Panorama => new PanoramaAlertMonitor(),
-            AlertMonitorType.Permanent => new PermanentAlertMonitor(),
-            _ => new DefaultAlertMonitor()
+            AlertMonitorType.Price or AlertMonitorType.PRICE => new TradingPlatform.PresentationLayer.ExpressionAlert.Monitor.PriceAlertMonitor_Simple(),
+            AlertMonitorType.Symbol or AlertMonitorType.SYMBOL => new TradingPlatform.PresentationLayer.ExpressionAlert.Monitor.SymbolAlertMonitor_Simple(),
+            AlertMonitorType.Account or AlertMonitorType.ACCOUNT => new TradingPlatform.PresentationLayer.ExpressionAlert.Monitor.AccountAlertMonitor_Simple(),
+            _ => new TradingPlatform.PresentationLayer.ExpressionAlert.Monitor.AdvancedAlertMonitor()
         };
 
         return monitor;

@@ -15,18 +15,18 @@ namespace 낙
         /// <inheritdoc/>
         public bool IsSendNotificationEnabled
         {
-            get { return TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Notification, out var action) && action.Enabled; }
+            get { return TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Message, out var action) && action.Enabled; }
             // Setting the value does nothing when no matching action exists, so the value is lost
             // rather than stored elsewhere.
-            private set { if (TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Notification, out var action)) action.Enabled = value; }
+            private set { if (TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Message, out var action)) action.Enabled = value; }
         }
 
         /// <inheritdoc/>
         public string NotificationText
         {
             // With no notification action the text reads as empty rather than null.
-            get { return TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Notification, out var action) ? action.Text : string.Empty; }
-            private set { if (TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Notification, out var action)) action.Text = value; }
+            get { return TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Message, out var action) ? action.Text : string.Empty; }
+            private set { if (TryGetAction<PluginActions.MessageCustomAction>(PluginActions.CustomActionType.Message, out var action)) action.Text = value; }
         }
 
         /// <inheritdoc/>

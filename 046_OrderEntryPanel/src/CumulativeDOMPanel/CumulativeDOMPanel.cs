@@ -37,7 +37,7 @@ namespace CumulativeDOMPanel
                 AllowSettings = false,
                 CustomProperties = new Dictionary<string, object> {
                     { "SelectionMode", SelectionMode.AvailableSelect },
-                    { ALLOW_MANUAL_CREATION, true }
+                    { PluginInfo.Const.ALLOW_MANUAL_CREATION, true }
                 }
             };
         }

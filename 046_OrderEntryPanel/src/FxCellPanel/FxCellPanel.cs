@@ -756,7 +756,8 @@ namespace FxCellPanel
 			// e.g. MinLot 0.01 with LotSize 100000 gives a minimum of 1000 units when not in lots.
 			this.quantityNumeric.Minimum = (decimal)this.CurrentSymbol.MinLot * conversionCoef;
 			this.quantityNumeric.Maximum = (decimal)this.CurrentSymbol.MaxLot * conversionCoef;
-			this.quantityNumeric.Increment = qtyStep * conversionCoef;
+			// The step is already in the field's unit (NotionalValueStep is in units), so it is not scaled again.
+			this.quantityNumeric.Increment = qtyStep;
 			// Decimal places follow the step's precision, so a step of 0.01 allows two decimals.
 			this.quantityNumeric.DecimalPlaces = qtyStep.GetValuePrecision();
 			// A value passed in is in lots and is scaled like the bounds; with none, the field

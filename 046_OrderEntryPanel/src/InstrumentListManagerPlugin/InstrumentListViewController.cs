@@ -23,7 +23,7 @@ namespace InstrumentListManagerPlugin
         private ButtonViewController deleteController;
         private SymbolList list;
 
-        public InstrumentListViewController(IHtmlBindable bindedObject, string templateName, SymbolList list) : base(bindedObject, templateName)
+        public InstrumentListViewController(IHtmlBindable bindedObject, string templateName, SymbolList list) : base(bindedObject, templateName, null)
         {
             this.list = list;
         }

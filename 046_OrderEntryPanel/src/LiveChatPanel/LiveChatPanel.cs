@@ -108,7 +108,7 @@ namespace LiveChatPanel
             }
             catch (Exception e)
             {
-                Core.Instance.Loggers.Log(error: e);
+                Core.Instance.Loggers.Log(e);
             }
         }
     }

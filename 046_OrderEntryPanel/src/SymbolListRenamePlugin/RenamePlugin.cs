@@ -146,7 +146,7 @@ namespace SymbolListRenamePlugin
         private void ValidateName()
         {
             string validationMessage = string.Empty;
-            if (this.renamingItem.IsNameAllowed(this.newNameController.Text, out validationMessage))
+            if (this.renamingItem.IsNameAllowed(this.newNameController.Text, ref validationMessage))
             {
                 this.saveController.Enabled = true;
             }

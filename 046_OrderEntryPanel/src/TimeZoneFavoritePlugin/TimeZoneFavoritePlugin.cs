@@ -167,7 +167,7 @@ namespace TimeZoneFavoritePlugin
         {
             base.OnPopulate();
 
-            this.BindedObject.UpdateHtml($"{this.ElementId}:time-zone-name", HtmlAction.Clear, TimeZone.ShortName(this.timeZone));
+            this.BindedObject.UpdateHtml($"{this.ElementId}:time-zone-name", HtmlAction.Clear, this.timeZone.ShortName);
             this.BindedObject.UpdateHtml($"{this.ElementId}:time-zone-cities", HtmlAction.Clear, TimeZone.Cities(this.timeZone));
 
             // Marks the item matching the current selection as active; the comparison is by
@@ -179,7 +179,7 @@ namespace TimeZoneFavoritePlugin
         protected override void SubscribeEvents()
         {
             base.SubscribeEvents();
-            this.BindedObject.AddEventHandler(this.ElementId, HtmlEvents.Click, this.OnTimeZoneSelected, true, new[] { "value" });
+            this.BindedObject.AddEventHandler(this.ElementId, HtmlEvents.Click, this.OnTimeZoneSelected, true, "value");
         }
 
         protected override void UnsubscribeEvents()

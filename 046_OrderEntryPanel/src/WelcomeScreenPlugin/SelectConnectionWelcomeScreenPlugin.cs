@@ -64,10 +64,10 @@ namespace WelcomeScreenPlugin
 
 			SelectedConnection = dxFeedConnection;
 
-			Window.Browser.AddEventHandler(START_BUTTON_ID, "onclick", OnStartButtonClick, valueFromElemWhenDone: true, "value");
+			Window.Browser.AddEventHandler(START_BUTTON_ID, "onclick", OnStartButtonClick, stopPropogation: true, "value");
 			// Each option's change handler just swaps the selection; the event value is ignored.
-			Window.Browser.AddEventHandler(CONNECTION_1_ID, "onchange", (string el, object arg) => SelectedConnection = dxFeedConnection, valueFromElemWhenDone: true, "value");
-			Window.Browser.AddEventHandler(CONNECTION_2_ID, "onchange", (string el, object arg) => SelectedConnection = binanceConnection, valueFromElemWhenDone: true, "value");
+			Window.Browser.AddEventHandler(CONNECTION_1_ID, "onchange", (string el, object arg) => SelectedConnection = dxFeedConnection, stopPropogation: true, "value");
+			Window.Browser.AddEventHandler(CONNECTION_2_ID, "onchange", (string el, object arg) => SelectedConnection = binanceConnection, stopPropogation: true, "value");
 		}
 
 		public override void Populate(PluginParameters args = null)

@@ -37,7 +37,7 @@ namespace WelcomeScreenPlugin
 		public override void Initialize()
 		{
 			base.Initialize();
-			Window.Browser.AddEventHandler("startButton", "onclick", OnStartButtonClick, valueFromElemWhenDone: true, "value");
+			Window.Browser.AddEventHandler("startButton", "onclick", OnStartButtonClick, stopPropogation: true, "value");
 		}
 
 		public override void Localize()

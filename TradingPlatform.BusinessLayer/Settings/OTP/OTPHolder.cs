@@ -5,4 +5,7 @@ public class OTPHolder
 {
     /// <summary>The password the user typed.</summary>
     public string OTPValue { get; set; }
+
+    /// <summary>Run by the dialog once the user confirmed (OTPValue set) or cancelled (OTPValue null).</summary>
+    public Action Callback { get; set; }
 }

@@ -39,12 +39,12 @@ internal sealed class MessageAccountConverter : JsonConverter<MessageAccountBase
 
                 lookahead.Read();
 
-                // Property names are compared against the C# member names, so the match is
-                // case-sensitive and must equal the incoming key exactly.
-                if (name == nameof(MessageAccountError.Error))
+                // Property names are compared with the members' names regardless of case (the stream
+                // sends "error" and "event", as the models' JSON names say).
+                if (string.Equals(name, nameof(MessageAccountError.Error), StringComparison.OrdinalIgnoreCase))
                     return JsonSerializer.Deserialize<MessageAccountError>(ref reader);
 
-                if (name == nameof(MessageAccountEventBase.Event))
+                if (string.Equals(name, nameof(MessageAccountEventBase.Event), StringComparison.OrdinalIgnoreCase))
                 {
                     _event = lookahead.GetString();
                     continue;

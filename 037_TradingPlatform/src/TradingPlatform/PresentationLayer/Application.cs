@@ -88,7 +88,7 @@ namespace TradingPlatform.PresentationLayer
         private VsConnectionManager vsConnectionManager;
 
 #if AREA_RTD
-        public RTDConnectionManager RDPConnectionManager { get; private set; }
+        public RTDConnectionManager RDPConnectionManager { get; private set; } = new RTDConnectionManager();
 #endif
         /// <summary>
         /// Counts 500 ms ticks since the last auto-save; reset to zero after each save.

@@ -20,7 +20,7 @@ namespace TableFilterPopupPlugin.ViewControllers
         public event Action<decimal?> EndValueChanged;
 
         public NumberRangeFilterItemViewController(IHtmlBindable bindedObject, decimal? startValue, decimal? endValue) :
-            base(bindedObject, "range")
+            base(bindedObject, "range", null)
         {
             StartValue = startValue;
             EndValue = endValue;

@@ -16,7 +16,7 @@ namespace TableFilterPopupPlugin.ViewControllers
 
         private SelectItem Item { get; set; }
 
-        public PredefinedDateRangeViewController(IHtmlBindable bindedObject, SelectItem item, string templateName = "dateMenuItem") : base(bindedObject, templateName)
+        public PredefinedDateRangeViewController(IHtmlBindable bindedObject, SelectItem item, string templateName = "dateMenuItem") : base(bindedObject, templateName, null)
         {
             Item = item;
         }

@@ -33,7 +33,7 @@ namespace WorkspaceManagerPlugin.ViewControllers
 		{
 			// Listening on mousedown instead of click means the action fires as soon as the button
 			// goes down, without waiting for release.
-			BindedObject.AddEventHandler(ValueId, "onmousedown", OnMouseDown, valueFromElemWhenDone: true, "value");
+			BindedObject.AddEventHandler(ValueId, "onmousedown", OnMouseDown, stopPropogation: true, "value");
 		}
 
 		protected override void UnsubscribeEvents()

@@ -7,7 +7,7 @@ namespace ElraZo.RestApi.Models.Fundamentals
     /// service's reply. Missing keys leave defaults of 0, false or null. A JSON null for any float
     /// or bool throws during deserialization.
     /// </summary>
-    public class EarningReports
+    public partial class EarningReports
     {
         /// <summary>
         /// The identifiers and dates are plain strings with no format check, and they are null when

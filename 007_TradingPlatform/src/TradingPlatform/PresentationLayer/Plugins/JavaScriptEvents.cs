@@ -10,6 +10,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// for example "onclick" for a click.
         /// </summary>
         public const string ON_CLICK = "onclick";
+        public const string OnClick = ON_CLICK; // the name the table filter editors use
         public const string ON_CHANGE = "onchange";
         public const string ON_INPUT = "oninput";
         public const string ON_FOCUS = "onfocus";

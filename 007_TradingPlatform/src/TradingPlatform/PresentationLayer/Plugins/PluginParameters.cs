@@ -83,7 +83,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         public bool TryGetValue<TValue>(string name, out TValue value)
         {
             value = default(TValue);
-            if (!this.TryGetValue(name, out object obj))
+            if (!base.TryGetValue(name, out object obj))
             {
                 return false;
             }

@@ -128,11 +128,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItems.SettingItemConditionViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Alert:
                         result = new SettingItemAlertDataViewController(bindedObject, settingItem, parentId);
                         break;
-#endif
                     case SettingItemType.Color:
                         result = new SettingItemColorViewController(bindedObject, settingItem, parentId);
                         break;

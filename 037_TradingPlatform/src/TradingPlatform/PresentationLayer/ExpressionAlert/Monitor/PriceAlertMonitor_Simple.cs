@@ -1,6 +1,7 @@
 namespace TradingPlatform.PresentationLayer.ExpressionAlert.Monitor
 {
     using BusinessLayer;
+    using BusinessLayer.Utils;
     using PresentationLayer.Plugins.Abstractions.CustomActions;
     using PresentationLayer.Plugins.Abstractions.CustomActions.AlertMonitors;
     using PresentationLayer.Plugins.Abstractions.CustomActions.Models;

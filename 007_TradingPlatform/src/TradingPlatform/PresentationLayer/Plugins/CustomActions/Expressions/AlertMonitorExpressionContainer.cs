@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions;
 /// <summary>
 /// The expression container.
 /// </summary>
-public class AlertMonitorExpressionContainer : IExpressionContainer
+public class AlertMonitorExpressionContainer : IExpressionContainer, ICustomizable
 {
     #region Properties
 

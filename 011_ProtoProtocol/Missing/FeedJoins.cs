@@ -1,0 +1,105 @@
+// The hidden-name classes that src/MelviRio/MelviRio.cs calls through aliases (FeedAuthManager, FeedLoginResult,
+// FeedConnectionType, FeedDataVendor, FeedTradingAccessor, FeedTradingVendor, AssemblyResolver,
+// AuthenticodeValidator); they are absent, and are joined here to the part's own classes: the login (Authorization),
+// the dxFeed data vendor (MelviRio.2.cs), the wire client (WSSClient), the trading vendor (ProtoApi.ProtoVendor) and
+// the integrity guards (PluginIntegrity).
+using System.Reflection;
+using MelviRio;
+
+namespace 낗
+{
+    internal enum 낗넆
+    {
+        Demo,
+        Live,
+    }
+
+    /// <summary>The login result: the login reply and whether it gave a token.</summary>
+    internal class 낗냽
+    {
+        public 낗냽(AuthInfo authInfo) => this.AuthInfo = authInfo;
+
+        public AuthInfo AuthInfo { get; }
+
+        public bool IsSuccess => string.IsNullOrEmpty(this.AuthInfo?.Message) && !string.IsNullOrEmpty(this.AuthInfo?.Token);
+
+        public string Message => this.AuthInfo?.Message;
+
+        internal static Environments ToEnvironment(낗넆 type) => type == 낗넆.Demo ? Environments.demo : Environments.live;
+    }
+
+    /// <summary>Logs in through the part's Authorization.</summary>
+    internal class 낗냦
+    {
+        public 낗냽 낿(string user, string password, 낗넆 type, CancellationToken token)
+            => new(new Authorization().Get(user, password, 낗냽.ToEnvironment(type), token));
+    }
+
+    /// <summary>The assembly guard: the file must carry a valid signature (PluginIntegrity.SignatureCheck).</summary>
+    internal static class 낗냩
+    {
+        public static void 낿(string path) => PluginIntegrity.SignatureCheck.EnsureSigned(path);
+    }
+
+    /// <summary>The build guard: both assemblies of one product and version (PluginIntegrity.AssemblyIdentityCheck).</summary>
+    internal static class 낗낔
+    {
+        public static void 낿(Assembly core, Assembly own) => PluginIntegrity.AssemblyIdentityCheck.EnsureSameIdentity(core, own);
+    }
+
+    /// <summary>The dxFeed data vendor of a login (MelviRio.2.cs).</summary>
+    internal class 낗냥 : MelviRioDataVendor, TradingPlatform.BusinessLayer.Integration.IHistoryVendor,
+        TradingPlatform.BusinessLayer.Integration.IQuoteVendor, TradingPlatform.BusinessLayer.Integration.ISymbolVendor,
+        TradingPlatform.BusinessLayer.Integration.IVolumeAnalysisVendor
+    {
+        /// <summary>The sub-vendor's key in the connection.</summary>
+        public string Key { get; set; }
+
+        public 낗냥(낗냽 login, 낗넆 type) : base(login.AuthInfo, 낗냽.ToEnvironment(type))
+        {
+        }
+    }
+
+    /// <summary>The wire client of a login: the trading socket address and token from the login reply.</summary>
+    internal class 낗낼
+    {
+        public 낗낼(낗냽 login, string environment, bool isTraceLogsEnabled)
+        {
+            this.Client = new WSSClient(new Config { Wss = login.AuthInfo.Wss, Token = login.AuthInfo.Token }, environment, isTraceLogsEnabled);
+        }
+
+        public WSSClient Client { get; }
+    }
+}
+
+namespace 낗
+{
+    /// <summary>
+    /// The trading vendor MelviRio.cs registers. It is the part's ProtoApi.ProtoVendor, which is not in this build yet
+    /// (its domain layer is absent, see the csproj), so this stand-in refuses the connection and offers nothing.
+    /// </summary>
+    internal class 낗냔 : TradingPlatform.BusinessLayer.Integration.Vendor, TradingPlatform.BusinessLayer.Integration.ITradingVendor
+    {
+        /// <summary>The sub-vendor's key in the connection.</summary>
+        public string Key { get; set; }
+
+        public 낗냔(낗낼 accessor, 낗냥 dataVendor)
+        {
+            this.Accessor = accessor;
+            this.DataVendor = dataVendor;
+        }
+
+        public 낗낼 Accessor { get; }
+
+        public 낗냥 DataVendor { get; }
+
+        /// <summary>Use the dxFeed naming of plain stock symbols.</summary>
+        public bool 낒넉냘 { get; set; }
+
+        public override TradingPlatform.BusinessLayer.ConnectionResult Connect(TradingPlatform.BusinessLayer.ConnectRequestParameters connectRequestParameters)
+            => TradingPlatform.BusinessLayer.ConnectionResult.CreateFail("The trading vendor (ProtoApi.ProtoVendor) is not in this build");
+
+        public override IList<TradingPlatform.BusinessLayer.Integration.MessageAsset> GetAssets(CancellationToken token)
+            => new List<TradingPlatform.BusinessLayer.Integration.MessageAsset>();
+    }
+}

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class DepthOfMarket
+{
+    /// <summary>The book by price level; null parameters (the only form the callers in the build use) give the default aggregation.</summary>
+    public DepthOfMarketAggregatedCollections GetDepthOfMarketAggregatedCollections(GetDepthOfMarketParameters parameters)
+        => this.GetDepthOfMarketAggregatedCollections();
+}

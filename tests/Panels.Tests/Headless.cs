@@ -1,0 +1,86 @@
+using System.Reflection;
+using TradingPlatform.PresentationLayer.Plugins;
+
+namespace Panels.Tests;
+
+/// <summary>
+/// Test harness in place of 032's window and browser and 037's host: any interface member answers a default (an
+/// interface or plain-class result is another headless object or a new instance), the browser keeps the element handlers the panel registers so a test
+/// can click, and a message box is answered Yes.
+/// </summary>
+public class Headless : DispatchProxy
+{
+    public readonly Dictionary<(string Id, string Event), JavaScriptHandler> Handlers = new();
+    public readonly List<(string Id, HtmlAction Action, string Value)> Updates = new();
+    public static readonly List<string> Messages = new();
+    /// <summary>The host's setting values (037's SettingsManager in the program): no default symbol or account.</summary>
+    public static readonly Dictionary<string, object> Settings = new() { ["IsDefaultSymbolEnable"] = false, ["IsDefaultAccountEnable"] = false };
+    private readonly Dictionary<string, object> children = new();
+
+    public static T Create<T>() where T : class => DispatchProxy.Create<T, Headless>();
+
+    public static IApplication InstallApplication()
+    {
+        lock (Messages)
+        {
+            if (Application.Instance == null)
+                typeof(Application).GetProperty(nameof(Application.Instance), BindingFlags.Public | BindingFlags.Static)!
+                    .SetValue(null, Create<IApplication>());
+            return Application.Instance!;
+        }
+    }
+
+    /// <summary>Raises an element's event as the browser would (e.g. a button's click).</summary>
+    public static void Raise(IHtmlBindable browser, string id, string eventName = "click", object args = null)
+    {
+        var handlers = ((Headless)(object)browser).Handlers;
+        if (!handlers.TryGetValue((id, eventName), out var handler))
+            throw new KeyNotFoundException($"{id} {eventName}; registered: " + string.Join(", ", handlers.Keys));
+        handler(id, args);
+    }
+
+    protected override object Invoke(MethodInfo targetMethod, object[] args)
+    {
+        switch (targetMethod.Name)
+        {
+            case nameof(IHtmlBindable.AddEventHandler):
+                lock (this.Handlers)
+                    this.Handlers[((string)args[0], (string)args[1])] = (JavaScriptHandler)args[2];
+                return null;
+            case nameof(IHtmlBindable.UpdateHtml) when args.Length == 3 && args[2] is string or null:
+                lock (this.Updates)
+                    this.Updates.Add(((string)args[0], (HtmlAction)args[1], (string)args[2]));
+                return null;
+            case nameof(INotificator.ShowMessageBox):
+                var box = (MessageBoxParameters)args[0];
+                lock (Messages)
+                    Messages.Add(box.Message);
+                box.Callback?.Invoke(MessageBoxResult.Yes);
+                return null;
+            case nameof(ISettingsProvider.GetSettingValue) when args.Length == 1:
+                lock (Settings)
+                    return Settings.GetValueOrDefault((string)args[0]);
+            case nameof(ISettingsProvider.SetSettingValue):
+                lock (Settings)
+                    Settings[(string)args[0]] = args[1];
+                return null;
+            case nameof(INativeDispatcher.Invoke):
+            case nameof(INativeDispatcher.InvokeAsync):
+                return args[0] is Delegate work ? work.DynamicInvoke() : null;
+        }
+        var type = targetMethod.ReturnType;
+        bool creatable = type.IsClass && !type.IsAbstract && type != typeof(string) && type.GetConstructor(Type.EmptyTypes) != null;
+        if ((type.IsInterface || creatable) && targetMethod.Name.StartsWith("get_"))
+        {
+            lock (this.children)
+            {
+                if (!this.children.TryGetValue(targetMethod.Name, out var child))
+                    this.children[targetMethod.Name] = child = type.IsInterface
+                        ? typeof(DispatchProxy).GetMethod(nameof(DispatchProxy.Create), 2, Type.EmptyTypes)!.MakeGenericMethod(type, typeof(Headless)).Invoke(null, null)
+                        : Activator.CreateInstance(type);
+                return child;
+            }
+        }
+        return type.IsValueType && type != typeof(void) ? Activator.CreateInstance(type) : null;
+    }
+}
