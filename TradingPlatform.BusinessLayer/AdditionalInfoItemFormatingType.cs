@@ -17,4 +17,6 @@ public enum AdditionalInfoItemFormatingType
     /// <summary>The value as it is (035's ProjectX name).</summary>
     NotFormated = None,
     AssetBalance = AssetAmount,
+    /// <summary>An amount in the trading currency (011's MelviRio name).</summary>
+    TradingValue = Money,
 }

@@ -215,7 +215,10 @@ public partial class Connection
     }
 
     private void ReportProgress(int progress)
-        => this.ConnectingProgressChanged?.Invoke(this, new ConnectionConnectingProgressChangedEventArgs(this, progress));
+    {
+        this.lastProgress = progress;
+        this.ConnectingProgressChanged?.Invoke(this, new ConnectionConnectingProgressChangedEventArgs(this, progress));
+    }
 
     private void ChangeState(ConnectionState newState)
     {
@@ -226,6 +229,8 @@ public partial class Connection
             if (oldState == newState)
                 return;
             this.State = newState;
+            if (newState == ConnectionState.Connected)
+                this.connectedAt = DateTime.UtcNow;
         }
 
         var args = new ConnectionStateChangedEventArgs(this, oldState, newState, this.LastConnectionResult);

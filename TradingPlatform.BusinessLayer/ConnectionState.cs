@@ -22,6 +22,10 @@ public enum ConnectionState
     ConnectionOpen = Connected,
     // a default connection that opens in the connection wizard (028)
     Wizard = 10,
+    /// <summary>The connection screen's names: a closed connection is disconnected; a dropped link being restored.</summary>
+    Closed = Disconnected,
+    Reconnecting = 11,
+    Reconnected,
     /// <summary>A listed connection, ready to be connected (044's initial state).</summary>
     Enabled = Disconnected,
     /// <summary>Not connected (035's Quandl initial state, 046's state after a disconnect).</summary>

@@ -45,6 +45,7 @@ public sealed partial class ConnectionsManager
     public Connection CreateConnection(ConnectionInfo info)
     {
         var connection = new Connection(info);
+        connection.ConnectingProgressChanged += (sender, e) => this.ConnectionConnectingProgressChanged?.Invoke(sender, e);
         lock (this.locker)
             this.connections.Add(connection);
         this.ConnectionAdded?.Invoke(connection);

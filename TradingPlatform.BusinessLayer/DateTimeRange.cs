@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>How far back a history is loaded: a length given as a period.</summary>
-public class DateTimeRange
+public partial class DateTimeRange
 {
     public Period Period { get; }
 

@@ -28,4 +28,6 @@ public enum FutureContractType
     Outright = Definite,
     FuturesContract = 600,
     NotDefined = 601,
+    /// <summary>A weekly contract, which may trade under its own symbol id (011's MelviRio).</summary>
+    WeekFuture = 602,
 }

@@ -26,5 +26,7 @@ public enum NettingType
     Multiple = MultiPosition,
     OTC = 103,
     HedgingSymmetric = 110,
+    /// <summary>One position per instrument on the account, positions of several instruments side by side (011's MelviRio).</summary>
+    HedgingForSingleInstrument = 111,
     Undefined = Default,
 }

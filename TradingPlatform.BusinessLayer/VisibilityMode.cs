@@ -6,7 +6,10 @@ public enum VisibilityMode
     Visible,
     Hidden,
     HiddenInGUI,
+    OnlyInner = HiddenInGUI, // the name the colour picker saves its favourites under (kept in settings, not shown)
+    OnlyInRuntime = HiddenInGUI, // the connection screen's recent connections: kept in settings, not shown
     Simple,
+    Basic = Simple, // the connection screen's name for settings shown on the simple (login) form
     OnlyChildRow,
     ALL,
     Invisible = Hidden,

@@ -75,15 +75,15 @@ namespace 낗
 namespace 낗
 {
     /// <summary>
-    /// The trading vendor MelviRio.cs registers. It is the part's ProtoApi.ProtoVendor, which is not in this build yet
-    /// (its domain layer is absent, see the csproj), so this stand-in refuses the connection and offers nothing.
+    /// The trading vendor MelviRio.cs registers: the part's ProtoApi.ProtoVendor over the login's wire client.
     /// </summary>
-    internal class 낗냔 : TradingPlatform.BusinessLayer.Integration.Vendor, TradingPlatform.BusinessLayer.Integration.ITradingVendor
+    internal class 낗냔 : MelviRio.ProtoApi.ProtoVendor, TradingPlatform.BusinessLayer.Integration.ITradingVendor
     {
         /// <summary>The sub-vendor's key in the connection.</summary>
         public string Key { get; set; }
 
         public 낗냔(낗낼 accessor, 낗냥 dataVendor)
+            : base(new ProtoClient(accessor.Client), new NordetiaClient(accessor.Client))
         {
             this.Accessor = accessor;
             this.DataVendor = dataVendor;
@@ -95,11 +95,5 @@ namespace 낗
 
         /// <summary>Use the dxFeed naming of plain stock symbols.</summary>
         public bool 낒넉냘 { get; set; }
-
-        public override TradingPlatform.BusinessLayer.ConnectionResult Connect(TradingPlatform.BusinessLayer.ConnectRequestParameters connectRequestParameters)
-            => TradingPlatform.BusinessLayer.ConnectionResult.CreateFail("The trading vendor (ProtoApi.ProtoVendor) is not in this build");
-
-        public override IList<TradingPlatform.BusinessLayer.Integration.MessageAsset> GetAssets(CancellationToken token)
-            => new List<TradingPlatform.BusinessLayer.Integration.MessageAsset>();
     }
 }

@@ -7,4 +7,5 @@ public class CancelAllOpenOrdersOnAccountRequest : RequestParameters
 {
     public override RequestType Type => RequestType.ExecuteCustom;
     public string AccountId { get; set; }
+    public AccountComplexIdentifier AccountComplexIdentifier { get; set; }
 }

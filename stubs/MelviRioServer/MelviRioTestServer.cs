@@ -3,7 +3,7 @@
 // and the allowed exchanges, with the trading socket address in the reply header; GET /ws upgrades to the trading
 // WebSocket, whose binary frames carry protobuf ClientRequestMsg (in) and ServerResponseMsg (out): login by token,
 // ping/pong, account list, orders and positions, order insert (accepted as submitted, with a server id) and remove,
-// cancel/flat. Balances and daily P/L are pushed after a successful login.
+// cancel/flat, contracts by symbol or id. Balances and daily P/L are pushed after a successful login.
 using System.Collections.Concurrent;
 using System.Net;
 using System.Net.Sockets;
@@ -49,6 +49,7 @@ public sealed class MelviRioTestServer : IDisposable
 
     public List<AccountHeaderMsg> Accounts { get; } = new();
     public List<PositionInfoMsg> Positions { get; } = new();
+    public List<ContractRespMsg> Contracts { get; } = new();
     public ConcurrentDictionary<long, OrderInfoMsg> Orders { get; } = new();
     /// <summary>The last login request body the service got.</summary>
     public JsonNode LastLogin { get; private set; }
@@ -163,6 +164,12 @@ public sealed class MelviRioTestServer : IDisposable
                     balances.BalanceInfoes.Add(account.Balance);
                 if (balances.BalanceInfoes.Count > 0)
                     Send(ws, balances);
+                // The day's result per account: nothing is filled on this server, so it is zero.
+                var daily = new ServerResponseMsg();
+                foreach (var account in Accounts)
+                    daily.DailyPls.Add(new DailyPlRespMsg { AccNumber = account.accountNumber });
+                if (daily.DailyPls.Count > 0)
+                    Send(ws, daily);
             }
         }
 
@@ -185,6 +192,15 @@ public sealed class MelviRioTestServer : IDisposable
                     break;
             }
             Send(ws, new ServerResponseMsg { InfoMsg = info });
+        }
+
+        if (request.ContractReq != null)
+        {
+            // An unknown symbol or id is answered with the request's own fields and no contract id.
+            var req = request.ContractReq;
+            var contract = Contracts.FirstOrDefault(c => (!string.IsNullOrEmpty(req.FeedSymbol) && c.FeedSymbol == req.FeedSymbol) || (req.ContractId != 0 && c.ContractId == req.ContractId))
+                ?? new ContractRespMsg { FeedSymbol = req.FeedSymbol, ContractId = 0 };
+            Send(ws, new ServerResponseMsg { ContractMsg = contract });
         }
 
         foreach (var order in request.Orders)

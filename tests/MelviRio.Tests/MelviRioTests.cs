@@ -1,6 +1,7 @@
 using MelviRio;
 using MelviRioServer;
 using ProtoProtocol;
+using TradingPlatform.BusinessLayer;
 
 namespace MelviRio.Tests;
 
@@ -103,5 +104,93 @@ public class MelviRioTests : IDisposable
         {
             client.Disconnect();
         }
+    }
+
+    [Fact]
+    public void TradingVendor_ThroughTheCore_ListsAccountsPlacesAndCancelsAnOrder()
+    {
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var account = Assert.Single(connection.BusinessObjects.Accounts);
+            Assert.Equal(("7001", "EVAL-7001"), (account.Id, account.Name));
+            var symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL);
+
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 4500.25, Quantity = 2
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            var wire = Assert.Single(server.Orders.Values);
+            Assert.Equal((55L, -2, 4500.25), (wire.ContractId, wire.PendingQty, wire.OrderPrice));
+            WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) != null);
+            var order = Core.Instance.GetOrderById(placed.OrderId, connection.Id);
+            Assert.Equal((4500.25, 2d, Side.Sell), (order.Price, order.TotalQuantity, order.Side));
+
+            var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+            Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+            Assert.Empty(server.Orders);
+            WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) == null);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void TradingVendor_OrderTheServerRefuses_FailsWithItsReason()
+    {
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var refused = connection.Vendor.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL), AccountId = "9999", Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 1
+            });
+
+            Assert.Equal((TradingOperationResultStatus.Failure, "Unknown account"), (refused.Status, refused.Message));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void TradingVendor_PnLIsThePriceMoveInTicksTimesTheTickValue()
+    {
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var pnl = connection.Vendor.CalculatePnL(new PnLRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL), Side = Side.Sell, OpenPrice = 100.5, ClosePrice = 100, Quantity = 2
+            });
+
+            Assert.Equal(50, pnl.GrossPnL.Value);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    private Connection ConnectTradingVendor()
+    {
+        server.Contracts.Add(new ContractRespMsg { FeedSymbol = BehindGuardMelviRio.SYMBOL, ContractId = 55, contractInfo = new ContractInfoMsg { TickSize = 0.25, TickValue = 12.5 } });
+        Core.Instance.Initialize();
+        var connection = BehindGuardMelviRio.CreateConnection("trader", "secret");
+        var connected = connection.Connect();
+        Assert.True(connected.Success, connected.Message);
+        return connection;
+    }
+
+    private static void WaitFor(Func<bool> condition)
+    {
+        var until = DateTime.UtcNow.AddSeconds(10);
+        while (!condition() && DateTime.UtcNow < until)
+            Thread.Sleep(50);
+        Assert.True(condition());
     }
 }

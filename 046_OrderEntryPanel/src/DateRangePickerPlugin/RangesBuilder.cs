@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Text;
+using TradingPlatform.BusinessLayer; // DateTimeRange is in the core namespace
 using TradingPlatform.BusinessLayer.Utils;
 using BusinessLayer = TradingPlatform.BusinessLayer;
 

@@ -4,6 +4,7 @@ using System.Drawing;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
+using Utils = TradingPlatform.BusinessLayer.Utils; // the core's Utils namespace the sound name is read from
 
 namespace MessageBoxScreenPlugin
 {

@@ -10,9 +10,9 @@ namespace MelviRio.ProtoApi;
 
 internal class ProtoVendor : Vendor
 {
-    private const string QUOTING_CURRENCY_USD = "USD";
+    internal const string QUOTING_CURRENCY_USD = "USD";
 
-    private const string SEPARATOR = "-";
+    internal const string SEPARATOR = "-";
 
     private readonly ProtoClient _client;
 
@@ -362,9 +362,10 @@ internal class ProtoVendor : Vendor
         }
 
         var result = _client.NewOrder(order, parameters.CancellationToken, parameters.RequestId, out var errorMessage);
-        if (result != null)
+        if (result != null && string.IsNullOrEmpty(errorMessage))
         {
-            // The terminal order id combines the account id and the server order id.
+            // The terminal order id combines the account id and the server order id; a report the server refused (with
+            // its reason) is an error even though it carries a server id.
             return TradingOperationResult.CreateSuccess(parameters.RequestId, IdBuilder.OrderId(accountId, result.Value));
         }
 

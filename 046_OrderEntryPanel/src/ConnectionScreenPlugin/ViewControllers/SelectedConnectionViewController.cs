@@ -33,6 +33,8 @@ namespace ConnectionScreenPlugin.ViewControllers
         private const string ID_FORM_ERROR = "form_error";
         private const string ID_FORM_CONNECTED = "form_connected";
         private const string ID_BUTTON_CONNECT = "connect";
+        /// <summary>Where a vendor's known issue is read ({0}: vendor name); settable so a run can point it elsewhere.</summary>
+        public static string IssuesUrl = "https://updates.vendor.example/misc/{0}/issues.xml";
 
         #endregion
 
@@ -420,7 +422,7 @@ namespace ConnectionScreenPlugin.ViewControllers
                 {
                     using (var client = new HttpClient())
                     {
-                        using (var response = client.GetAsync($"https://updates.vendor.example/misc/{connection.VendorName}/issues.xml").Result)
+                        using (var response = client.GetAsync(string.Format(IssuesUrl, connection.VendorName)).Result)
                         {
                             if (response != null && response.StatusCode == HttpStatusCode.OK)
                             {
@@ -527,7 +529,7 @@ namespace ConnectionScreenPlugin.ViewControllers
             if (updatedConnection.Id != ConnectionInfo.ConnectionId)
                 return;
 
-            this.BindedObject.UpdateHtml("status_connecting:label", HtmlAction.InnerHtml, string.IsNullOrEmpty(e.Progress) ? loc._("Connecting...") : e.Progress);
+            this.BindedObject.UpdateHtml("status_connecting:label", HtmlAction.InnerHtml, e.Progress <= 0 ? loc._("Connecting...") : $"{loc._("Connecting...")} {e.Progress}%"); // the core reports progress in percent
         }
         #endregion
 

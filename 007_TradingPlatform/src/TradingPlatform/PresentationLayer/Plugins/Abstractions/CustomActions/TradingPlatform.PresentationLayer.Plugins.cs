@@ -538,9 +538,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.Plugins.PluginParameters
         Date = 0,
         DateTime = 1,
         Classic,
-        DATE,
+        DATE = Classic, // the picker builds the date-only page under this name and matches it as Classic
         DATETIME,
-        PlatformSelectorUsing24HrsTime,
+        PlatformSelectorUsing24HrsTime = DATETIME, // the date-time page of the builder
         Range,
         dateTimePickers,
     }

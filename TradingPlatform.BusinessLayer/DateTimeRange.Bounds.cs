@@ -1,0 +1,43 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A range given by a period back from now, or a fixed From/To range (Custom).</summary>
+public enum DateTimeRangeType
+{
+    Backward,
+    Custom,
+}
+
+/// <summary>The From/To form of the range the date-range picker reads and sets.</summary>
+public partial class DateTimeRange
+{
+    private DateTime from;
+    private DateTime to;
+
+    public DateTimeRangeType RangeType { get; private set; } = DateTimeRangeType.Backward;
+
+    /// <summary>A fixed range (Custom).</summary>
+    public DateTimeRange(DateTime from, DateTime to) => this.SetRange(from, to);
+
+    /// <summary>A copy of another range (a period range stays relative to now).</summary>
+    public DateTimeRange(DateTimeRange other)
+    {
+        this.Period = other.Period;
+        this.RangeType = other.RangeType;
+        this.from = other.from;
+        this.to = other.to;
+    }
+
+    /// <summary>Start: the fixed start of a Custom range, else now (UTC) less the period.</summary>
+    public DateTime From => this.RangeType == DateTimeRangeType.Custom ? this.from : this.GetFrom(DateTime.UtcNow);
+
+    /// <summary>End: the fixed end of a Custom range, else now (UTC).</summary>
+    public DateTime To => this.RangeType == DateTimeRangeType.Custom ? this.to : DateTime.UtcNow;
+
+    /// <summary>Makes this a fixed (Custom) range of these bounds.</summary>
+    public void SetRange(DateTime from, DateTime to)
+    {
+        this.from = from;
+        this.to = to;
+        this.RangeType = DateTimeRangeType.Custom;
+    }
+}
