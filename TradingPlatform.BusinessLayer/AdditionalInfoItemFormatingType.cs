@@ -19,4 +19,6 @@ public enum AdditionalInfoItemFormatingType
     AssetBalance = AssetAmount,
     /// <summary>An amount in the trading currency (011's MelviRio name).</summary>
     TradingValue = Money,
+    /// <summary>A count or plain number (025's Deribit name).</summary>
+    Number = Double,
 }

@@ -99,6 +99,7 @@ namespace DeribitVendor
     {
         [EnumMember(Value = "buy")] Buy,
         [EnumMember(Value = "sell")] Sell,
+        [EnumMember(Value = "zero")] Zero,
     }
 
     [JsonConverter(typeof(StringEnumConverter))]
@@ -235,6 +236,52 @@ namespace DeribitVendor
 
         [JsonProperty("direction")]
         public DeribitDirection Direction { get; set; }
+
+        // The fields of a user trade (private/get_user_trades_by_instrument_and_time, the user.changes channel).
+        [JsonProperty("order_id")]
+        public string OrderId { get; set; }
+
+        [JsonProperty("trade_seq")]
+        public string TradeSeq { get; set; }
+
+        [JsonProperty("index_price")]
+        public decimal IndexPrice { get; set; }
+
+        [JsonProperty("mark_price")]
+        public decimal MarkPrice { get; set; }
+
+        [JsonProperty("order_type")]
+        public DeribitOrderType OrderType { get; set; }
+
+        [JsonProperty("liquidation")]
+        public string Liquidation { get; set; }
+
+        [JsonProperty("liquidity")]
+        public string Liquidity { get; set; }
+
+        [JsonProperty("fee")]
+        public decimal Fee { get; set; }
+
+        [JsonProperty("fee_currency")]
+        public string FeeCurrency { get; set; }
+
+        [JsonProperty("state")]
+        public DeribitOrderState State { get; set; }
+
+        [JsonProperty("reduce_only")]
+        public bool ReduceOnly { get; set; }
+
+        [JsonProperty("self_trade")]
+        public bool SelfTrade { get; set; }
+
+        [JsonProperty("label")]
+        public string Label { get; set; }
+
+        [JsonProperty("iv")]
+        public decimal OptionImpliedVolatility { get; set; }
+
+        [JsonProperty("underlying_price")]
+        public decimal UnderlyingPrice { get; set; }
     }
 
     internal class DeribitTradesResult
@@ -377,6 +424,9 @@ namespace DeribitVendor
 
         [JsonProperty("mark_iv")]
         public double DefaultIV { get; set; }
+
+        [JsonProperty("mark_price")]
+        public decimal MarkPrice { get; set; }
     }
 
     /// <summary>One level: [action, price, amount].</summary>

@@ -4,15 +4,29 @@ using System.Runtime.Serialization;
 using DeribitVendor;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
+using TradingPlatform.BusinessLayer;
 using TradingPlatform.VendorAPI.Deribit;
 
 namespace 냎
 {
-    /// <summary>The inner vendor the facade builds over the signed client: the part's market-data vendor.</summary>
-    internal class 냎냦 : DeribitMarketDataVendor
+    /// <summary>The inner vendor the facade builds over the signed client: the part's trading vendor (on its market-data vendor).</summary>
+    internal class 냎냦 : DeribitTradingVendor
     {
         public 냎냦(냎냃 client) : base(client)
         {
+        }
+
+        /// <summary>The part's order types, each with the time-in-force values the exchange takes.</summary>
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+        {
+            var tifs = new[] { TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK };
+            return new List<OrderType>
+            {
+                new DeribitVendor.API.DeribitLimitOrderType(tifs),
+                new DeribitVendor.API.DeribitMarketOrderType(tifs),
+                new DeribitVendor.API.DeribitStopLimitOrderType(tifs),
+                new DeribitVendor.API.DeribitStopMarketOrderType(tifs),
+            };
         }
     }
 
@@ -47,19 +61,8 @@ namespace 냎
         internal static string 낿(string hexKey, string data) => SignatureHelper.Sign(hexKey, data);
     }
 
-    // Replies of the trading and report requests of 냎냃; the trading layer that reads them is not in the build.
-    internal class 냎냔
-    {
-    }
-
-    internal class 냎냚
-    {
-    }
-
-    internal class 냎넁
-    {
-    }
-
+    // The replies of the trading requests of 냎냃 (냎냔 account summary, 냎냚 open order, 넁 position) are the trading
+    // models of DeribitTradingModels.cs, joined by aliases in GlobalUsings.cs. The three paged history replies:
     internal class 냎낚
     {
     }
@@ -99,9 +102,12 @@ namespace 냎
     [JsonConverter(typeof(StringEnumConverter))]
     internal enum 냎냠
     {
-        [EnumMember(Value = "index_price")] IndexPrice,
-        [EnumMember(Value = "mark_price")] MarkPrice,
-        [EnumMember(Value = "last_price")] LastPrice,
+        // The values are those of the "Trigger on" selector (constants.cs: index 0, last 1, mark 2), which the trading
+        // vendor casts to this type; None when no trigger was chosen.
+        None = -1,
+        [EnumMember(Value = "index_price")] IndexPrice = 0,
+        [EnumMember(Value = "last_price")] LastPrice = 1,
+        [EnumMember(Value = "mark_price")] MarkPrice = 2,
     }
 }
 

@@ -1,5 +1,6 @@
 // The base socket client of the signed client 냎냃: the part's DeribitWebSocketApi under the names 냎냃 overrides and
-// calls, plus the market-data members DeribitMarketDataVendor calls on it (handlers, order book, last, chart data).
+// calls, plus the market-data members DeribitMarketDataVendor calls on it (handlers, order book, last, chart data) and
+// the private channels and replies of the trading vendor (DeribitTradingVendor).
 using DeribitVendor;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.VendorAPI.Deribit;
@@ -10,6 +11,8 @@ namespace 냎
     {
         private Action<DeribitOrderBook> orderBook;
         private Action<DeribitErrorResponse> errors;
+        private Action<DeribitUserChanges> userChanges;
+        private Action<DeribitPortfolio> portfolio;
 
         public 냎냣(string address) : base(address)
         {
@@ -35,6 +38,19 @@ namespace 냎
 
         protected virtual void 낿(string channel, JToken token)
         {
+            // The private channels of the trading vendor (constants.cs names them).
+            if (channel.StartsWith(Channels.UserChanges + "."))
+            {
+                this.userChanges?.Invoke(token.ToObject<DeribitUserChanges>());
+                return;
+            }
+
+            if (channel.StartsWith(Channels.UserPortfolio + "."))
+            {
+                this.portfolio?.Invoke(token.ToObject<DeribitPortfolio>());
+                return;
+            }
+
             if (channel.StartsWith(Channels.Book + "."))
             {
                 this.orderBook?.Invoke(token.ToObject<DeribitOrderBook>());
@@ -52,6 +68,21 @@ namespace 냎
             {
                 message.Response = data.ToObject<DeribitResult<DeribitChartResult>>();
                 return;
+            }
+
+            // The replies of the requests the trading vendor makes beyond the signed client's own (냎냃.Trading.cs).
+            switch (message.Method)
+            {
+                case JRpcMethods.api_private_user_trades_by_instrument_and_time:
+                    message.Response = data.ToObject<DeribitResult<DeribitTradesResult>>();
+                    return;
+                case PublicDataSubKeys.endpoint_get_book_summary_by_instrument:
+                    message.Response = data.ToObject<DeribitResult<IList<DeribitTicker>>>();
+                    return;
+                case JRpcMethods.api_private_deposits:
+                case JRpcMethods.api_private_withdrawals:
+                    message.Response = data.ToObject<DeribitResult<냎냴<DeribitTransfer>>>();
+                    return;
             }
 
             if (message is DeribitResponseWaiter<DeribitResponse> waiter)
@@ -129,6 +160,14 @@ namespace 냎
         internal void AddHandler(DeribitIndexPriceChangedHandler handler) => this.IndexPriceChanged += handler;
 
         internal void RemoveHandler(DeribitIndexPriceChangedHandler handler) => this.IndexPriceChanged -= handler;
+
+        internal void Subscribe(Action<DeribitUserChanges> handler) => this.userChanges += handler;
+
+        internal void Unsubscribe(Action<DeribitUserChanges> handler) => this.userChanges -= handler;
+
+        internal void Subscribe(Action<DeribitPortfolio> handler) => this.portfolio += handler;
+
+        internal void Unsubscribe(Action<DeribitPortfolio> handler) => this.portfolio -= handler;
 
         internal void AddHandler(Action<DeribitErrorResponse> handler) => this.errors += handler;
 

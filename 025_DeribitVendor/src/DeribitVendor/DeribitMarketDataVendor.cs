@@ -10,7 +10,7 @@ using DeribitVendor.API.Models;
 
 namespace DeribitVendor
 {
-    class DeribitMarketDataVendor : DeribitBaseVendor
+    partial class DeribitMarketDataVendor : DeribitBaseVendor
     {
         #region Private fields
         private readonly DeribitApiClient client;

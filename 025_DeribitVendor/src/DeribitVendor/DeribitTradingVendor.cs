@@ -4,6 +4,7 @@ using System.Threading;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.VendorAPI.Deribit;
 using System;
 
 namespace DeribitVendor
