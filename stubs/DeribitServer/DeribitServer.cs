@@ -4,7 +4,8 @@
 // repository: here they are the markers those tables return ("{낸}", "{냎낣.냎낒냶}"...), taken as the client sends and
 // reads them. Served: the signed login (HMAC-SHA256 of "timestamp\nnonce\ndata" with the client secret), the currency
 // and instrument lists, chart bars (public/get_tradingview_chart_data), trades by instrument and time, subscribe and
-// unsubscribe, and pushes on the quote, trade and book channels of the subscribed instruments.
+// unsubscribe, and pushes on the quote, trade and book channels of the subscribed instruments. The private (account and
+// trading) methods are in DeribitServer.Trading.cs.
 using System.Collections.Concurrent;
 using System.Security.Cryptography;
 using System.Text;
@@ -14,7 +15,7 @@ using Newtonsoft.Json.Linq;
 
 namespace DeribitServer;
 
-public sealed class DeribitExchange : LocalServer
+public sealed partial class DeribitExchange : LocalServer
 {
     // Keys and values the client reads and sends (its table's markers).
     private const string Id = "{냆}", Result = "{냘}", Error = "{냼}", NotifyMethod = "{냞}", NotifyParams = "{넄}",
@@ -108,6 +109,7 @@ public sealed class DeribitExchange : LocalServer
                     return;
                 }
                 session.State["auth"] = true;
+                session.State["token"] = "token-" + id;
                 Reply(session, id, new JObject { ["access_token"] = "token-" + id, ["refresh_token"] = "refresh-" + id, ["expires_in"] = 900, ["token_type"] = "bearer" });
                 return;
             case Currencies:
@@ -137,6 +139,8 @@ public sealed class DeribitExchange : LocalServer
                 Reply(session, id, new JArray(channels));
                 return;
             default:
+                if (OnTradingMessage(session, id, method, parameters))
+                    return;
                 Reply(session, id, "ok");
                 return;
         }

@@ -9,7 +9,7 @@ namespace DeribitVendor.Tests;
 /// signature of the core's and its own file and ends the process when they are not signed, as in this build, and its
 /// demo and live addresses are hidden strings. This vendor does what DeribitVendor.Connect does after the guard: reads
 /// the client id and secret, builds the part's inner vendor 냎냦 over its signed client 냎냃 (at the address of a
-/// setting) and forwards to it, its messages pushed to the core.
+/// setting) and forwards to it (market data and trading, as DeribitVendor does), its messages pushed to the core.
 /// </summary>
 public sealed class BehindGuardDeribitVendor : Vendor
 {
@@ -66,4 +66,18 @@ public sealed class BehindGuardDeribitVendor : Vendor
     public override void UnSubscribeSymbol(SubscribeQuotesParameters p) => vendor.UnSubscribeSymbol(p);
     public override HistoryMetadata GetHistoryMetadata(CancellationToken token) => vendor?.GetHistoryMetadata(token);
     public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters p) => vendor.LoadHistory(p);
+    public override IList<MessageAccount> GetAccounts(CancellationToken token) => vendor.GetAccounts(token);
+    public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => vendor.GetCryptoAssetBalances(token);
+    public override PnL CalculatePnL(PnLRequestParameters p) => vendor.CalculatePnL(p);
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => vendor?.GetAllowedOrderTypes(token);
+    public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => vendor?.GetPendingOrders(token);
+    public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => vendor?.GetPositions(token);
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters p) => vendor?.PlaceOrder(p);
+    public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters p) => vendor?.ModifyOrder(p);
+    public override TradingOperationResult CancelOrder(CancelOrderRequestParameters p) => vendor?.CancelOrder(p);
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters p) => vendor?.ClosePosition(p);
+    public override TradesHistoryMetadata GetTradesMetadata() => vendor?.GetTradesMetadata();
+    public override IList<MessageReportType> GetReportsMetaData(CancellationToken token) => vendor?.GetReportsMetaData(token);
+    public override Report GenerateReport(ReportRequestParameters p) => vendor?.GenerateReport(p);
+    public override void SendCustomRequest(RequestParameters p) => vendor?.SendCustomRequest(p);
 }

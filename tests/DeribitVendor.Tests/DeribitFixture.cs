@@ -5,8 +5,9 @@ using TradingPlatform.BusinessLayer;
 namespace DeribitVendor.Tests;
 
 /// <summary>
-/// One replacement exchange for all tests (BTC; the perpetual, one dated future and a call on it; bars and trades of
-/// the perpetual), the core initialized from the output folder, and one connected connection to it.
+/// One replacement exchange for all tests (BTC, ETH and USDC, 1.5 BTC on the account; the perpetual, one dated future
+/// and a call on it; bars and trades of the perpetual, its mark price), the core initialized from the output folder, and
+/// one connected connection to it.
 /// </summary>
 public sealed class DeribitFixture : IDisposable
 {
@@ -21,6 +22,10 @@ public sealed class DeribitFixture : IDisposable
     public DeribitFixture()
     {
         Server.AddCurrency("BTC", "Bitcoin", 4);
+        Server.AddCurrency("ETH", "Ethereum", 4);
+        Server.AddCurrency("USDC", "USD Coin", 2);
+        Server.SetBalance("BTC", 1.5m);
+        Server.SetMarkPrice("BTC-PERPETUAL", 40000);
         Server.AddInstrument("BTC", DeribitExchange.FutureKind, Instrument("BTC-PERPETUAL", "future", 0.5m, 10, 32503680000000, "perpetual"));
         Server.AddInstrument("BTC", DeribitExchange.FutureKind, Instrument("BTC-27DEC24", "future", 2.5m, 10, new DateTimeOffset(Expiry).ToUnixTimeMilliseconds(), "month"));
         var call = Instrument("BTC-27DEC24-50000-C", "option", 0.0005m, 0.1m, new DateTimeOffset(Expiry).ToUnixTimeMilliseconds(), "month");
