@@ -1,4 +1,5 @@
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
 
 namespace DeribitVendor.Tests;
 
@@ -18,8 +19,13 @@ public sealed class DeribitTradingTests
     public void AccountAndBalancesAfterConnect()
     {
         Assert.Equal(("7001", "deribit-user"), (Account.Id, Account.Name));
-        var btc = fixture.Connection.Vendor.GetCryptoAssetBalances(CancellationToken.None).Single(b => b.AssetId == "BTC");
-        Assert.Equal((1.5, 1.5, 0d), (btc.TotalBalance, btc.AvailableBalance, btc.ReservedBalance));
+        MessageCryptoAssetBalances Btc() => fixture.Connection.Vendor.GetCryptoAssetBalances(CancellationToken.None).Single(b => b.AssetId == "BTC");
+        // 1.5 BTC less the fees of the other tests' fills (portfolio pushes); nothing held by orders or positions between tests
+        fixture.WaitFor(() => Btc().TotalBalance == (double)fixture.Server.Balance("BTC"), "the balance");
+        var btc = Btc();
+        Assert.Equal(0d, btc.ReservedBalance);
+        Assert.InRange(btc.TotalBalance, 1.4999, 1.5);
+        Assert.Equal(btc.TotalBalance, btc.AvailableBalance);
         Assert.Contains(fixture.Connection.OrderTypes, t => t.Id == OrderType.Limit);
     }
 
@@ -92,6 +98,36 @@ public sealed class DeribitTradingTests
         finally
         {
             Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        }
+    }
+
+    [Fact]
+    public void StopMarketOrderWaitsUntriggeredThenFillsWhenTheMarkReachesIt()
+    {
+        var stop = fixture.Connection.OrderTypes.Single(t => t.Behavior == OrderTypeBehavior.Stop);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = Perpetual, Account = Account, Side = Side.Buy, OrderTypeId = stop.Id, TriggerPrice = 40500, Quantity = 50, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => Core.Instance.Orders.Any(o => o.TriggerPrice == 40500), "the stop");
+        var order = Core.Instance.Orders.Single(o => o.TriggerPrice == 40500);
+        Assert.Equal((stop.Id, OrderStatus.Opened), (order.OrderTypeId, order.Status));
+
+        fixture.Server.SetMarkPrice("BTC-PERPETUAL", 40500);
+        try
+        {
+            fixture.WaitFor(() => !Core.Instance.Orders.Any(o => o.Id == order.Id)
+                && fixture.Connection.BusinessObjects.Trades.Any(t => t.Quantity == 50 && t.Side == Side.Buy), "the trigger and the fill");
+            Assert.Equal(40500d, fixture.Connection.BusinessObjects.Trades.Single(t => t.Quantity == 50 && t.Side == Side.Buy).Price);
+            Assert.Equal(50, fixture.Server.PositionSize("BTC-PERPETUAL"));
+        }
+        finally
+        {
+            fixture.Server.SetMarkPrice("BTC-PERPETUAL", 40000);
+            fixture.WaitFor(() => Core.Instance.GetPositionById("BTC-PERPETUAL", fixture.Connection.Id) != null, "the position");
+            Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = Core.Instance.GetPositionById("BTC-PERPETUAL", fixture.Connection.Id), CloseQuantity = 50 });
+            fixture.WaitFor(() => Core.Instance.GetPositionById("BTC-PERPETUAL", fixture.Connection.Id) == null, "the position to close");
         }
     }
 }
