@@ -44,6 +44,9 @@ namespace 낭
     {
         internal static DateTime 낿(long? milliseconds) => BellaVio.Internal.ResponseExtensions.ToDateTime(milliseconds);
 
+        /// <summary>A number as the order requests send it (invariant culture, shortest round-trip form).</summary>
+        internal static string 낿(double value) => value.ToString("R", System.Globalization.CultureInfo.InvariantCulture);
+
         internal static IList<TResult> 낿<TMessage, TResult>(낭낦<TMessage> response, Func<TMessage, IEnumerable<TResult>> selector) where TMessage : ResponseMessage, new()
             => BellaVio.Internal.ResponseExtensions.Collect(response, selector);
     }
@@ -88,6 +91,18 @@ namespace 낒
         internal static ValratecHistoryPeriod 낿(TradingPlatform.BusinessLayer.BasePeriod period) => period.ToHistoryPeriod();
         internal static string 낿(낭.낭낕 position) => position.ToGroupKey();
         internal static List<TradingPlatform.BusinessLayer.VariableTick> 낿(낭.낭넃 contract) => contract.ToVariableTicks();
+        internal static string 낿(ValratecOrderType? orderType) => orderType.ToOrderTypeName();
+        internal static string 낿(낭.StrategyOrder order) => order.ToOrderTypeName();
+        internal static TradingPlatform.BusinessLayer.OrderStatus 낿(ValratecOrderStatus? status) => status.ToOrderStatus();
+        internal static string 낿(ValratecOrderStatus status) => status.ToDisplayString();
+        internal static TradingPlatform.BusinessLayer.Side 낿(ValratecOrderSide? side) => side.ToSide();
+        internal static ValratecOrderSide 낒(TradingPlatform.BusinessLayer.Side side) => side.ToOrderSide();
+        internal static TradingPlatform.BusinessLayer.Side 낿(TradingPlatform.BusinessLayer.Side side) => side.Opposite();
+        internal static ValratecOrderDuration 낿(TradingPlatform.BusinessLayer.TimeInForce timeInForce) => timeInForce.ToOrderDuration();
+        internal static TradingPlatform.BusinessLayer.TimeInForce 낿(ValratecOrderDuration? duration) => duration.ToTimeInForce();
+        internal static bool 낿(IList<TradingPlatform.BusinessLayer.SlTpHolder> current, IList<TradingPlatform.BusinessLayer.SlTpHolder> other) => current.HasTrailingChanges(other);
+        internal static double? 낿(this string text) => text.ToNullableDouble();
+        internal static T 낿<T>(this string text, T defaultValue) where T : struct => text.ParseOrDefault(defaultValue);
     }
 
     /// <summary>

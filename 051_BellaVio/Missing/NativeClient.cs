@@ -13,8 +13,11 @@ namespace NativeClient
         }
     }
 
-    /// <summary>The client the public vendor builds (absent under this name): the part's MQTT client 낭냜.</summary>
-    internal class Client : 낭.낭냜
+    /// <summary>
+    /// The client the public vendor builds (absent under this name): the part's order-service client 낭냔 (the MQTT
+    /// client 낭냜 with the account's balance, fill, position and strategy streams and the order requests).
+    /// </summary>
+    internal class Client : 낭.낭냔
     {
         public Client(ClientSettings settings) : base(settings)
         {
@@ -22,10 +25,10 @@ namespace NativeClient
     }
 
     /// <summary>
-    /// The vendor the public vendor forwards to (absent under this name). It stands for the part's trading vendor
-    /// 낭.낭냻, which is not in this build (see the csproj), so it is that vendor's base: the market-data vendor 낭.낭넌.
+    /// The vendor the public vendor forwards to (absent under this name): the part's trading vendor 낭.낭냻 (accounts,
+    /// orders, positions and trades over the market-data vendor 낭.낭넌).
     /// </summary>
-    internal class TraderVendor : 낭.낭넌
+    internal class TraderVendor : 낭.낭냻
     {
         public TraderVendor(Client client) : base(client)
         {

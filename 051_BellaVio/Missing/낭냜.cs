@@ -54,6 +54,9 @@ namespace 낭
 
         internal 낭냼 ClientSettings => settings;
 
+        /// <summary>The settings under the name the order-service client 낭냔 reads them.</summary>
+        internal 낭냼 낺냋 => settings;
+
         internal bool IsConnected => client != null && client.IsConnected;
 
         public TimeSpan RoundTripTime { get; internal set; }
@@ -292,7 +295,7 @@ namespace 낭
             {
                 string text = Encoding.UTF8.GetString(args.ApplicationMessage.Payload);
                 JContainer message = (JContainer)JToken.Parse(text);
-                Process(message, message.SelectToken(MessageField)?.ToString());
+                낿(message, message.SelectToken(MessageField)?.ToString());
             }
             catch (Exception ex)
             {
@@ -302,7 +305,7 @@ namespace 낭
         }
 
         /// <summary>Routes one pushed message: the handshake, market data, or a reply to its waiter.</summary>
-        protected virtual void Process(JContainer message, string messageType)
+        protected virtual void 낿(JContainer message, string messageType)
         {
             switch (messageType)
             {
@@ -355,6 +358,13 @@ namespace 낭
             }
         }
 
+        /// <summary>Sends a request of the order-service client 낭냔 and collects its replies.</summary>
+        internal 낭낦<T> 낿<T>(낭냗 request, CancellationToken token) where T : 낭냿, new() => Send<T>(request, token);
+
+        /// <summary>Sends a request whose replies end as the waiter made by <paramref name="createWaiter"/> decides.</summary>
+        internal 낭낦<T> 낿<T>(낭냗 request, CancellationToken token, Func<long, ValratecResponseWaiter> createWaiter) where T : 낭냿, new()
+            => Send<T>(() => Publish(request), request.MId, request.Message, token, createWaiter: createWaiter);
+
         private 낭낦<T> Send<T>(낭냗 request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true) where T : 낭냿, new()
             => Send<T>(() => Publish(request), request.MId, request.Message, token, timeout, showDuration);
 
@@ -362,11 +372,11 @@ namespace 낭
         /// Registers the waiter, runs the send, waits (60 s unless given) and turns the collected replies into
         /// <typeparamref name="T"/>; timeouts and failures come back as an error result.
         /// </summary>
-        private 낭낦<T> Send<T>(Action send, long id, string request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true) where T : 낭냿, new()
+        private 낭낦<T> Send<T>(Action send, long id, string request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true, Func<long, ValratecResponseWaiter> createWaiter = null) where T : 낭냿, new()
         {
             try
             {
-                var waiter = new ValratecResponseWaiter(id);
+                var waiter = createWaiter?.Invoke(id) ?? new ValratecResponseWaiter(id);
                 waiters[id] = waiter;
                 Stopwatch duration = Stopwatch.StartNew();
                 send();

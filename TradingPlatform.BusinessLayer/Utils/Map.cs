@@ -3,7 +3,7 @@ using System.Collections;
 namespace TradingPlatform.BusinessLayer.Utils;
 
 /// <summary>A one-to-one map that is looked up both ways (direct: T1 to T2, reverse: T2 to T1).</summary>
-public class Map<T1, T2> : IEnumerable<KeyValuePair<T1, T2>>
+public partial class Map<T1, T2> : IEnumerable<KeyValuePair<T1, T2>>
 {
     private readonly Dictionary<T1, T2> direct = new();
     private readonly Dictionary<T2, T1> reverse = new();

@@ -116,7 +116,7 @@ namespace 낒
             };
         }
 
-        internal static string ToOrderTypeName(this 낭.낭납 order)
+        internal static string ToOrderTypeName(this 낭납 order)
         {
             return order.OrderType switch
             {

@@ -18,10 +18,12 @@ namespace 낭
         public StrategyChangeRequest(낭냝 order)
         {
             Message = a.v.낭냣();
-            var list = BuildParamUpdates(order);
+            var list = 낒(order);
             // Turned into an array at once, so later changes to the list do not reach the request.
             ParamUpdates = list.ToArray();
         }
+
+        protected virtual IList<ParamUpdate> 낒(낭냝 order) => BuildParamUpdates(order);
 
         protected virtual IList<ParamUpdate> BuildParamUpdates(낭냝 order)
         {

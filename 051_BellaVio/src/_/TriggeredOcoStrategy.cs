@@ -30,7 +30,7 @@ internal class TriggeredOcoStrategy : 낭.OcoStrategy {
         };
     }
 
-    internal override void Populate(낭.낭낓 update)
+    internal override void Populate(낭낓 update)
     {
         // The trigger order is read first, then the base clears and rebuilds the sub-orders.
         낭.OrderStrategy.PopulateOrder(update, TriggerOrderPopulateKey, (낭.StrategyOrder)this);
@@ -38,7 +38,7 @@ internal class TriggeredOcoStrategy : 낭.OcoStrategy {
     }
 
     protected override bool
-        TryApplyUpdate(낭.낭낾 naut,
+        TryApplyUpdate(낭낾 naut,
            out 낭.StrategyOrder order)
     {
         order = null;

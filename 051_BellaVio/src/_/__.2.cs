@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer.Integration;
 using 낒;
 namespace 낭
 {
-    internal sealed class 낭냻 : 낭넌
+    internal class 낭냻 : 낭넌
     {
         private readonly 낭냔 client;
         private readonly 낭냬 orderStore;

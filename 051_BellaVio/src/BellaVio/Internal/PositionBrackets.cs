@@ -67,7 +67,7 @@ namespace BellaVio.Internal {
 
                 return;
             }
-            if (order.OrderStatus is BellaVio.API.ValratecOrderStatus.Filled or BellaVio.API.ValratecOrderStatus.Canceled or BellaVio.API.ValratecOrderStatus.Rejected or BellaVio.API.ValratecOrderStatus.CancelRejected) {
+            if (order.OrderStatus is global::BellaVio.API.ValratecOrderStatus.Filled or global::BellaVio.API.ValratecOrderStatus.Canceled or global::BellaVio.API.ValratecOrderStatus.Rejected or global::BellaVio.API.ValratecOrderStatus.CancelRejected) {
 
                 // The ids are kept as strings, so the numeric strategy id is converted before
                 // lookup.

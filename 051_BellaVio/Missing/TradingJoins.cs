@@ -1,0 +1,251 @@
+using System;
+using System.Collections.Generic;
+using System.Runtime.Serialization;
+using System.Threading;
+using BellaVio.API;
+using Newtonsoft.Json;
+
+// The trading side's types that exist nowhere in the repository under any name, written from their callers, and the
+// Hangul names used namespace-qualified, joined by deriving from the part's clear-named class.
+
+namespace 낭
+{
+    /// <summary>
+    /// A strategy's (order draft's) kind. The part names it three ways: the Hangul members the client and strategies
+    /// switch on, the draft's own names (OrderKind: Simple, Bracket, Combined, TrailingStop) and the wire names of the
+    /// part's OrderStrategyType (EnumMember), which is the same set of five. This build's reading: a bracket of legs
+    /// is the bracket at offset, the combined stop-loss/trailing take-profit the order that triggers an OCO.
+    /// </summary>
+    internal enum 낭넄
+    {
+        [EnumMember(Value = "SingleOrder")] 날냦 = 0,
+        [EnumMember(Value = "OrderTriggersBracketAtOffset")] 날냳 = 1,
+        [EnumMember(Value = "OrderTriggersOCO")] 날넋 = 2,
+        [EnumMember(Value = "OrderCancelsOthers")] 날냍 = 3,
+        [EnumMember(Value = "TrailingStop")] 날냉 = 4,
+        [EnumMember(Value = "SingleOrder")] Simple = 날냦,
+        [EnumMember(Value = "OrderTriggersBracketAtOffset")] Bracket = 날냳,
+        [EnumMember(Value = "OrderTriggersOCO")] Combined = 날넋,
+        [EnumMember(Value = "TrailingStop")] TrailingStop = 날냉
+    }
+
+    /// <summary>An account's balances (the part's IAccountBalances).</summary>
+    internal interface 낭냴 : BellaVio.Contracts.IAccountBalances { }
+
+    /// <summary>A range of strategy ids (the part's IRange).</summary>
+    internal interface 낭냖 : BellaVio.Contracts.IRange { }
+
+    /// <summary>What hands out strategy-id ranges: the order-service client.</summary>
+    internal interface 낭냡
+    {
+        낭냖 낒(CancellationToken cancellationToken, out string error);
+    }
+
+    /// <summary>A strategy holding sub-orders (the part's IOrderGroup).</summary>
+    internal interface 낭낷 : BellaVio.Contracts.IOrderGroup { }
+
+    /// <summary>
+    /// The order-entry request the submissions derive from (the part's OrderEntryUpdateRequest); its parameter
+    /// builder is named 낿 by the Hangul-named requests.
+    /// </summary>
+    internal class 낭냢 : OrderEntryUpdateRequest
+    {
+        public 낭냢() { }
+
+        public 낭냢(낭냝 order) : base(order) { }
+
+        protected override IDictionary<string, string> BuildParameters(낭냝 order) => 낿(order);
+
+        protected virtual IDictionary<string, string> 낿(낭냝 order) => base.BuildParameters(order);
+    }
+
+    /// <summary>Subscription to the account's balance updates.</summary>
+    internal class 낭나 : 낭냗
+    {
+        [JsonProperty("SUBSCRIBE")]
+        public bool Subscribe { get; set; }
+
+        [JsonProperty("ACCOUNT")]
+        public string Account { get; set; }
+
+        public 낭나(bool subscribe)
+        {
+            Message = "SUBSCRIBE_ACCOUNT_BALANCE_UPDATE";
+            Subscribe = subscribe;
+        }
+    }
+
+    /// <summary>Subscription to the accounts' fills.</summary>
+    internal class 낭넍 : 낭냗
+    {
+        [JsonProperty("SUBSCRIBE")]
+        public bool Subscribe { get; set; }
+
+        [JsonProperty("ACCOUNTS")]
+        public string[] Account { get; set; }
+
+        [JsonProperty("SEND_PRIOR")]
+        public bool SendPrior { get; set; }
+
+        public 낭넍(bool subscribe)
+        {
+            Message = "SUBSCRIBE_FILLS_UPDATE";
+            Subscribe = subscribe;
+        }
+    }
+
+    /// <summary>Subscription to the accounts' position sets.</summary>
+    internal class 낭낮 : 낭냗
+    {
+        [JsonProperty("SUBSCRIBE")]
+        public bool Subscribe { get; set; }
+
+        [JsonProperty("ACCOUNTS")]
+        public string[] Account { get; set; }
+
+        [JsonProperty("SEND_PRIOR")]
+        public bool SendPrior { get; set; }
+
+        public 낭낮(bool subscribe)
+        {
+            Message = "SUBSCRIBE_POSITIONS_UPDATE";
+            Subscribe = subscribe;
+        }
+    }
+
+    /// <summary>The Hangul-named members the trading side calls on the part's clear-named classes.</summary>
+    internal static class TradingMembers
+    {
+        // Order-service client events.
+        internal static void 낿(this 낭냔 client, 낭냶 handler) => client.BalanceUpdated += handler;
+        internal static void 낒(this 낭냔 client, 낭냶 handler) => client.BalanceUpdated -= handler;
+        internal static void 낿(this 낭냔 client, 낭낣 handler) => client.FillsUpdated += handler;
+        internal static void 낒(this 낭냔 client, 낭낣 handler) => client.FillsUpdated -= handler;
+        internal static void 낿(this 낭냔 client, 낭냎 handler) => client.PositionSetUpdated += handler;
+        internal static void 낒(this 낭냔 client, 낭냎 handler) => client.PositionSetUpdated -= handler;
+        internal static void 낿(this 낭냔 client, 낭냯 handler) => client.StrategyEventsUpdated += handler;
+        internal static void 낒(this 낭냔 client, 낭냯 handler) => client.StrategyEventsUpdated -= handler;
+
+        // Balances.
+        internal static bool 낿(this 낭낺 balance, 낭낺 other) => balance.HasSameBalances(other);
+
+        // Strategy-id source.
+        internal static bool 낿(this 낭냭 source, CancellationToken token, out string error) => source.TryInitialize(token, out error);
+        internal static long? 낒(this 낭냭 source, CancellationToken token, out string error) => source.Next(token, out error);
+
+        // Order store.
+        internal static IList<낭납> 낿(this 낭냬 store, 낭낾[] updates) => store.ProcessUpdates(updates ?? Array.Empty<낭낾>());
+        internal static bool 낿(this 낭냬 store, string orderId, out 낭납 order) => store.TryGetOrder(orderId, out order);
+
+        // Positions.
+        internal static void 낿(this 낭낤 cache, Action<낭냱> handler) => cache.PositionUpdated += handler;
+        internal static void 낒(this 낭낤 cache, Action<낭냱> handler) => cache.PositionUpdated -= handler;
+        internal static void 낭(this 낭낤 cache, Action<낭냱> handler) => cache.PositionRemoved += handler;
+        internal static void 넌(this 낭낤 cache, Action<낭냱> handler) => cache.PositionRemoved -= handler;
+        internal static void 낿(this 낭낤 cache, 낭넑 positionSet) => cache.ApplyChanges(positionSet);
+
+        // Brackets of positions.
+        internal static void 낿(this 낭낗 store, string positionId, string symbolId) => store.Add(positionId, symbolId);
+        internal static void 낿(this 낭낗 store, string positionId) => store.Remove(positionId);
+        internal static bool 낿(this 낭낗 store, string positionId, out 낭낙 brackets) => store.TryGet(positionId, out brackets);
+        internal static void 낿(this 낭낗 store, 낭납 order) => store.Update(order);
+        internal static string[] 낿(this 낭낙 brackets) => brackets.GetStopLossIds();
+        internal static string[] 낒(this 낭낙 brackets) => brackets.GetTakeProfitIds();
+        internal static void 낿(this 낭낙 brackets, string strategyId) => brackets.AddTakeProfit(strategyId);
+        internal static void 낒(this 낭낙 brackets, string strategyId) => brackets.AddStopLoss(strategyId);
+        internal static void 낭(this 낭낙 brackets, string strategyId) => brackets.SetBrackets(strategyId);
+
+        // PnL calculators.
+        internal static void 낿(this 낭냕 store) => store.Clear();
+        internal static void 낿(this 낭냕 store, string symbolId, 낭났 position) => store.Add(symbolId, position);
+        internal static bool 낿(this 낭냕 store, string symbolId, out 낭냀 calculator) => store.TryGet(symbolId, out calculator);
+        internal static void 낿(this 낭냀 calculator, 낭냪 orderEvent) => calculator.Add(orderEvent);
+        internal static bool 낿(this 낭냀 calculator, 낭냪 orderEvent, 낭넃 definition, out double pnl) => calculator.TryCalculateRealizedPnl(orderEvent, definition, out pnl);
+    }
+}
+
+namespace 넌
+{
+    /// <summary>An account's balances reply (the part's AccountBalances).</summary>
+    internal class 넌낣 : BellaVio.Models.AccountBalances { }
+
+    /// <summary>Submission of a single order.</summary>
+    internal class 넌낤 : OrderPlaceRequest { public 넌낤(낭냝 order) : base(order) { } }
+
+    /// <summary>Submission of an order with a bracket at offset.</summary>
+    internal class 넌낷 : BracketOrderPlaceRequest { public 넌낷(낭냝 order) : base(order) { } }
+
+    /// <summary>
+    /// Submission of an order that triggers an OCO. Its own request class is absent; it carries the bracket request's
+    /// fields (first stop-loss and take-profit offsets) under its own kind.
+    /// </summary>
+    internal class 넌너 : BracketOrderPlaceRequest { public 넌너(낭냝 order) : base(order) { } }
+
+    /// <summary>Submission of a trailing stop.</summary>
+    internal class 넌낗 : TrailingOrderPlaceRequest { public 넌낗(낭냝 order) : base(order) { } }
+
+    /// <summary>Submission of a group of orders.</summary>
+    internal class 넌납 : OrderGroupRequest { public 넌납(List<낭냝> orders) : base(orders) { } }
+
+    /// <summary>Replace of a single order.</summary>
+    internal class 넌냂 : OrderModifyRequest { public 넌냂(낭냝 order) : base(order) { } }
+
+    /// <summary>Replace of a bracket's parent order and its offsets.</summary>
+    internal class 넌냯 : OrderParameterChangeRequest { public 넌냯(낭냝 order) : base(order) { } }
+
+    /// <summary>Replace of an order that triggers an OCO, with its legs.</summary>
+    internal class 넌냭 : BracketOrderModifyRequest { public 넌냭(낭냝 order) : base(order) { } }
+
+    /// <summary>Replace of one sub-order of an OCO.</summary>
+    internal class 넌냬 : SubOrderParameterChangeRequest { public 넌냬(낭냝 order) : base(order) { } }
+
+    /// <summary>Replace of a trailing stop.</summary>
+    internal class 넌낙 : TrailingOrderModifyRequest { public 넌낙(낭냝 order) : base(order) { } }
+
+    /// <summary>Subscription to the trader's strategy events.</summary>
+    internal class 넌낿 : 낭냗
+    {
+        [JsonProperty("SUBSCRIBE")]
+        public bool Subscribe { get; set; }
+
+        [JsonProperty("USERNAME")]
+        public string Username { get; set; }
+
+        [JsonProperty("SEND_PRIOR")]
+        public bool SendPrior { get; set; }
+
+        [JsonProperty("WANTS_STOPPED")]
+        public bool WantsStopped { get; set; }
+
+        public 넌낿(bool subscribe)
+        {
+            Message = "SUBSCRIBE_STRATEGY_NEVENTS_UPDATE";
+            Subscribe = subscribe;
+        }
+    }
+}
+
+namespace BellaVio.API.Contracts
+{
+    /// <summary>The order request of a submission event (the part's OrderRequestRecord).</summary>
+    internal class SubmitInfo : global::BellaVio.Data.OrderRequestRecord { }
+}
+
+namespace BellaVio.Integration
+{
+    /// <summary>The strategy-id query as the part's ValratecQueryLastDataResult calls it.</summary>
+    internal static class LastDataQueryExtensions
+    {
+        internal static 낭.낭냖 Execute(this 낭.낭냡 query, CancellationToken token, out string error) => query.낒(token, out error);
+    }
+
+    /// <summary>A position of one symbol (absent; written from ValratecPositionsCacheEntry, which implements it).</summary>
+    internal interface IValratecPosition
+    {
+        string PositionId { get; }
+        string Account { get; }
+        string Symbol { get; }
+        double? Quantity { get; }
+        double? AvgPrice { get; }
+    }
+}
