@@ -20,7 +20,7 @@ using Newtonsoft.Json.Linq;
 
 namespace BellaVioServer;
 
-public sealed class BackEnd : IAsyncDisposable
+public sealed partial class BackEnd : IAsyncDisposable
 {
     public const string InTopicPrefix = "{IN}";
     public const string OutTopicPrefix = "{OUT}";
@@ -78,6 +78,8 @@ public sealed class BackEnd : IAsyncDisposable
             var credentials = JObject.Parse(e.UserName ?? "{}");
             if ((string)credentials["username"] != UserName || (string)credentials["password"] != Password)
                 e.ReasonCode = MqttConnectReasonCode.BadUserNameOrPassword;
+            else
+                users[e.ClientId] = UserName;
         }
         catch (JsonException)
         {
@@ -99,10 +101,15 @@ public sealed class BackEnd : IAsyncDisposable
             return;
         var request = JObject.Parse(e.ApplicationMessage.ConvertPayloadToString());
         var reply = new JObject { ["MESSAGE"] = request["MESSAGE"], ["MID_REF"] = request["MID"] };
-        var pushes = Answer(e.ClientId, request, reply);
+        List<(string Client, JObject Message)> tradingPushes;
+        lock (trading)
+            tradingPushes = AnswerTrading(e.ClientId, request, reply);
+        var pushes = tradingPushes == null ? Answer(e.ClientId, request, reply) : Array.Empty<JObject>();
         await Send(e.ClientId, reply);
         foreach (var push in pushes)
             await Send(e.ClientId, push);
+        foreach (var (client, push) in tradingPushes ?? new())
+            await Send(client, push);
     }
 
     /// <summary>Fills the reply to one request; returns the market-data pushes that follow it.</summary>
