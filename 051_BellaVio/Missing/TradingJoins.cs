@@ -134,7 +134,7 @@ namespace 낭
         internal static long? 낒(this 낭냭 source, CancellationToken token, out string error) => source.Next(token, out error);
 
         // Order store.
-        internal static IList<낭납> 낿(this 낭냬 store, 낭낾[] updates) => store.ProcessUpdates(updates ?? Array.Empty<낭낾>());
+        internal static IList<낭납> 낿(this 낭냬 store, 낭낾[] updates) => store.ProcessUpdates(updates);
         internal static bool 낿(this 낭냬 store, string orderId, out 낭납 order) => store.TryGetOrder(orderId, out order);
 
         // Positions.
