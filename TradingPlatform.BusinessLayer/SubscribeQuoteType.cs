@@ -19,4 +19,5 @@ public enum SubscribeQuoteType
     MarketDepth = Level2,
     Terminal = Quote,
     DOM = Level2,
+    AllLast = Last,
 }

@@ -4,3 +4,4 @@ global using 낙냳 = 낙.BinanceVendorSettings;
 global using 낙냉 = 낙.BinanceVendorServices;
 global using 낙냰 = 낙.BinanceLastTradeInfo;
 global using 낙넆 = 낙.BinanceLastTradeInfoCollection;
+global using Level1UpdateFrequency = 낙.낙넇;

@@ -1,16 +1,48 @@
 namespace BinanceVendor.Infrastructure;
 
 using global::BinanceVendor.Configuration;
+using TradingPlatform.BusinessLayer;
 
 /// <summary>
-/// Builds a connection's components (endpoints, limiters, clients, context, sub-vendors).
-/// The sources build them through the connection builders of src/_/__.7.cs (낗납, picked by the connection id:
-/// 낗남 COIN-M, 낗냖 USDT-M, 낗낺 margin, 낗낚 and 낗냴 spot). The USDT-M and spot bases (낗냖, 낗냴), the sub-vendor bases
-/// (낗낒, 낙냝, 낙널) and most of what the builders create are absent from the sources, so the builders are not in this
-/// build and no components can be built: Create gives null, and Connect fails with its own message for settings that
-/// cannot be turned into components.
+/// Builds a connection's components (endpoints, limiters, clients, context, sub-vendors) through the connection
+/// builder the connection's name picks (낗납.낿 in src/_/__.7.cs), running its steps in the order each needs the
+/// former ones. A name no builder serves gives null, and Connect fails with its own message.
 /// </summary>
 internal static class ConnectionComponentsFactory
 {
-    public static 낙냉 Create(ConnectionParameters parameters) => null;
+    public static 낙냉 Create(ConnectionParameters parameters)
+    {
+        // The connection id is the connection's own id; the builders are picked by the name of the listed connection
+        // it was made from.
+        var connection = Core.Instance.Connections.All.FirstOrDefault(c => c.Id == parameters.ConnectionId);
+        var name = connection?.Info?.ConnectionId ?? parameters.ConnectionId;
+
+        낙.낙냛 builder;
+        try
+        {
+            builder = 낗.낗납.낿(name, parameters.Settings);
+        }
+        catch (ArgumentException)
+        {
+            return null;
+        }
+
+        return builder
+            .낿()
+            .낒()
+            .낭()
+            .넌()
+            .냶()
+            .냎()
+            .낰()
+            .낣()
+            .냯()
+            .냬()
+            .납()
+            .낷()
+            .냂()
+            .낤()
+            .냭()
+            .너();
+    }
 }

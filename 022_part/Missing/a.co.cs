@@ -216,4 +216,42 @@ internal static class co
 
     public static string 넑() => "{넑}";
 
+    public static string 냎냵() => "{냎냵}";
+
+    public static string 냎넉() => "{냎넉}";
+
+    public static string 냎낥() => "{냎낥}";
+
+    public static string 냶냏() => "{냶냏}";
+
+    public static string 냶냛() => "{냶냛}";
+
+    public static string 냶낧() => "{냶낧}";
+
+    public static string 냶냲() => "{냶냲}";
+
+    public static string 냶넂() => "{냶넂}";
+
+    public static string 냎냹() => "{냎냹}";
+
+    public static string 넌냢() => "{넌냢}";
+
+    public static string 넌냙() => "{넌냙}";
+
+    public static string 냎냼() => "{냎냼}";
+
+    public static string 넌나() => "{넌나}";
+
+    public static string 넌넅() => "{넌넅}";
+
+    public static string 넌냑() => "{넌냑}";
+
+    public static string 넌넍() => "{넌넍}";
+
+    public static string 넌냅() => "{넌냅}";
+
+    public static string 냥() => "{냥}";
+
+    public static string 낭낰() => "{낭낰}";
+
 }

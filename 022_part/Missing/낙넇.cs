@@ -6,4 +6,9 @@ internal enum 낙넇
     낒냰넏 = 0,
     낒낓 = 1,
     낒냰냪 = 2,
+
+    // The names the spot vendor reads the same values by: realtime quotes from their own stream, periodic ones
+    // from the ticker updates.
+    _1S = 낒낓,
+    _Refresh = 낒냰넏,
 }

@@ -80,6 +80,8 @@ public sealed class BinanceTestServer : IAsyncDisposable
         Rest("GET", "/api/v3/exchangeInfo", 20, _ => ExchangeInfo());
         Rest("GET", "/api/v3/depth", 5, ctx => Depth(ctx));
         Rest("GET", "/api/v3/klines", 2, ctx => Klines(ctx));
+        Rest("GET", "/api/v3/ticker/24hr", 80, _ => new JsonArray(Market.Symbols.Values.Select(s => Ticker24h(s)).ToArray()));
+        Rest("GET", "/api/v3/ticker/price", 4, _ => new JsonArray(Market.Symbols.Values.Select(s => (JsonNode)new JsonObject { ["symbol"] = s.Symbol, ["price"] = D(s.Mid) }).ToArray()));
 
         // ---- spot trading (signed) ----
         Rest("POST", "/api/v3/order", 1, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.NewOrder(a, "spot", p, Now, false))));
@@ -226,6 +228,24 @@ public sealed class BinanceTestServer : IAsyncDisposable
         return new JsonArray(Market.Bars(s, interval, start, end, limit).Select(b => (JsonNode)new JsonArray(
             b.OpenTime, D(b.Open), D(b.High), D(b.Low), D(b.Close), D(b.Volume), b.CloseTime,
             D(b.Volume * b.Close), b.Trades, D(b.Volume / 2), D(b.Volume / 2 * b.Close), "0")).ToArray());
+    }
+
+    /// <summary>24-hour statistics of a symbol, from its hourly bars of the last day and its book's best levels.</summary>
+    private JsonNode Ticker24h(SymbolInfo s)
+    {
+        var now = Now;
+        var bars = Market.Bars(s, 3_600_000, now - 86_400_000, now, 24);
+        var (bid, bidQty) = Market.Level(s, true, 0);
+        var (ask, askQty) = Market.Level(s, false, 0);
+        var open = bars.Count > 0 ? bars[0].Open : s.Mid;
+        return new JsonObject
+        {
+            ["symbol"] = s.Symbol, ["priceChange"] = D(s.Mid - open), ["prevClosePrice"] = D(open), ["lastPrice"] = D(s.Mid), ["lastQty"] = D(s.Step * 100),
+            ["bidPrice"] = D(bid), ["bidQty"] = D(bidQty), ["askPrice"] = D(ask), ["askQty"] = D(askQty), ["openPrice"] = D(open),
+            ["highPrice"] = D(bars.Count > 0 ? Math.Max(bars.Max(b => b.High), s.Mid) : s.Mid), ["lowPrice"] = D(bars.Count > 0 ? Math.Min(bars.Min(b => b.Low), s.Mid) : s.Mid),
+            ["volume"] = D(bars.Sum(b => b.Volume)), ["quoteVolume"] = D(bars.Sum(b => b.Volume * b.Close)), ["openTime"] = now - 86_400_000, ["closeTime"] = now,
+            ["count"] = bars.Sum(b => b.Trades),
+        };
     }
 
     private static JsonObject SpotOrder(ServerOrder o) => new()

@@ -60,6 +60,9 @@ namespace 낗
         /// </summary>
         public static 낙냛 낿(string connectionName, IList<TradingPlatform.BusinessLayer.SettingItem> settings)
         {
+            // 022: the COIN-M, USDT-M and margin builders stand on bases and sub-vendors absent from the sources and are
+            // not in this build; their connections get no builder (Connect is refused for them).
+#if BINANCE_DERIVATIVES_BUILDERS
             if (connectionName.Contains(a.co.낛()))
             {
                 return new 낗남(settings)
@@ -84,6 +87,7 @@ namespace 낗
                 };
             }
 
+#endif
             if (connectionName.Contains(a.co.냠()))
             {
                 return new 낗낚(settings)

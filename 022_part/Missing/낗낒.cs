@@ -1,0 +1,223 @@
+namespace 낗;
+
+using System.Collections.Concurrent;
+using BinanceAPI.Clients.Abstractions;
+using BinanceAPI.Clients.Models.ApiLimits;
+using BinanceAPI.Models.MarketData;
+using BinanceVendor.Infrastructure;
+using StreamConnectionManager;
+using StreamConnectionManager.Abstractions;
+using StreamConnectionManager.Models;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+/// <summary>
+/// Base of the market data sub-vendors (SpotMarketDataVendor, 낗냞 futures, MarginMarketDataVendor): on connect it
+/// loads the exchange info into the context's cache and joins the market stream manager; it gives the symbols,
+/// assets, exchanges and symbol types of the cache, subscribes and unsubscribes the streams its subclasses name for
+/// a symbol, turns stream messages into the platform's messages and loads history bars from the candles.
+/// </summary>
+internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor, IHistoryVendor, IVolumeAnalysisVendor, IStreamListener
+{
+    /// <summary>The exchange gives at most this many candles a request.</summary>
+    private const int CandlesPerRequest = 1000;
+
+    private readonly StreamConnectionManagerConfig config;
+    private readonly ConcurrentDictionary<string, 낙.낙냷> orderBooks = new();
+    private IStreamConnectionManager streamManager;
+
+    protected 낗낒(StreamConnectionManagerConfig config)
+    {
+        this.config = config;
+        this.Id = Guid.NewGuid().ToString("N");
+    }
+
+    public IBinanceMarketDataClient ApiClient { get; set; }
+
+    public 낙.낙낱 Context { get; set; }
+
+    public 낙.낙널 Factory { get; set; }
+
+    public TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor ExternalMarketDataVendor { get; set; }
+
+    /// <summary>Which of the exchange's symbols the connection offers (all when not set).</summary>
+    public Func<BinanceSymbol, bool> SymbolFiltrationPredicate { get; set; }
+
+    /// <summary>Makes the order book keeper of a symbol subscribed for level2.</summary>
+    public Func<낙.낙냷> OrderBookProcessorFactory { get; set; }
+
+    public string Id { get; }
+
+    /// <summary>One stream manager per endpoint and library, shared by the listeners that name the same.</summary>
+    public StreamConnectionManagerKey ManagerKey => new(this.config.Endpoint, this.Context.Settings.StreamConnectionLibrary);
+
+    public override ConnectionResult Connect(ConnectRequestParameters parameters)
+    {
+        var token = parameters.CancellationToken;
+        var exchangeInfo = 낙.낙내.낿(this.ApiClient.GetExchangeInfoAsync(BinanceRequestPriority.High, token), out var error);
+        if (error != null)
+            return ConnectionResult.CreateFail(error.ToString(), null);
+        if (token.IsCancellationRequested)
+            return ConnectionResult.CreateCancelled(null);
+        if (exchangeInfo?.Symbols == null)
+            return ConnectionResult.CreateFail(a.co.냹(), null);
+
+        this.Context.Cache.ExchangeInfo = exchangeInfo;
+        this.streamManager = StreamConnectionManagerFactory.RegisterListener(this, this.config);
+        this.Disconnected = false;
+
+        return base.Connect(parameters);
+    }
+
+    public override void Disconnect()
+    {
+        if (this.streamManager != null)
+        {
+            StreamConnectionManagerFactory.UnregisterListener(this);
+            this.streamManager = null;
+        }
+
+        this.orderBooks.Clear();
+        this.ExternalMarketDataVendor?.Disconnect();
+        this.Disconnected = true;
+
+        base.Disconnect();
+    }
+
+    public override IList<MessageSymbol> GetSymbols(CancellationToken token)
+        => this.Context.Cache.Symbols.Values
+            .Where(symbol => this.SymbolFiltrationPredicate?.Invoke(symbol) ?? true)
+            .Select(this.Factory.낭)
+            .ToList();
+
+    public override IList<MessageAsset> GetAssets(CancellationToken token)
+        => this.Context.Cache.Assets.Values.Select(this.Factory.낿).ToList();
+
+    public override IList<MessageExchange> GetExchanges(CancellationToken token)
+        => new List<MessageExchange> { new(낙.낙널.ExchangeId) { ExchangeName = 낙.낙널.ExchangeId } };
+
+    public override MessageSymbolTypes GetSymbolTypes(CancellationToken token) => new()
+    {
+        SymbolTypes = this.Context.Cache.Symbols.Values.Select(this.Factory.낿).Distinct().ToList(),
+    };
+
+    public virtual IList<MessageSymbolGroup> GetSymbolGroups(CancellationToken token) => new List<MessageSymbolGroup>();
+
+    public override IList<MessageRule> GetRules(CancellationToken token) => new List<MessageRule>();
+
+    /// <summary>Subscribes the symbol's streams of the given kinds ("symbol@kind", the symbol in lower case).</summary>
+    private protected void 낿(string symbolId, string[] streams)
+        => this.streamManager?.Subscribe(this, this.ToStreams(symbolId, streams));
+
+    private protected void 낒(string symbolId, string[] streams)
+        => this.streamManager?.Unsubscribe(this, this.ToStreams(symbolId, streams));
+
+    /// <summary>Starts keeping the symbol's order book (level2): the snapshot now, the diffs as they come.</summary>
+    private protected void 납(string symbolId)
+    {
+        var processor = this.OrderBookProcessorFactory?.Invoke();
+        if (processor == null)
+            return;
+
+        this.orderBooks[symbolId] = processor;
+        processor.LoadSnapshot(symbolId, this.Context.ConnectionCancellation);
+    }
+
+    private protected void 낷(string symbolId) => this.orderBooks.TryRemove(symbolId, out _);
+
+    public virtual void OnMessage(StreamMetadata stream, object message)
+    {
+        switch (message)
+        {
+            case BinanceTicker ticker:
+                this.낿(ticker);
+                break;
+            case BinanceTrade trade:
+                this.Context.Cache.LastTrade[trade.Symbol] = trade;
+                this.PushMessage(this.Factory.낿(trade));
+                break;
+            case BinanceOrderBookTicker bookTicker:
+                this.PushMessage(this.Factory.낿(bookTicker, Core.Instance.TimeUtils.DateTimeUtcNow));
+                break;
+            case BinanceDiffDepth depth when this.orderBooks.TryGetValue(depth.Symbol, out var processor):
+                processor.Process(depth, this.Context.ConnectionCancellation);
+                break;
+        }
+    }
+
+    public void OnStreamReconnected(StreamConnectionKey streamConnectionKey)
+    {
+    }
+
+    /// <summary>A ticker update: kept as the symbol's last ticker and pushed as its day bar.</summary>
+    private protected virtual void 낿(BinanceTicker ticker)
+    {
+        this.Context.Cache.Tickers[ticker.Symbol] = ticker;
+        this.PushMessage(this.Factory.낿(ticker, false));
+    }
+
+    public override HistoryMetadata GetHistoryMetadata(CancellationToken cancellation) => new()
+    {
+        AllowedAggregations = new[] { HistoryAggregationIds.Time },
+        AllowedPeriodsHistoryAggregationTime = new[]
+        {
+            Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.DAY1, Period.WEEK1,
+        },
+        AllowedHistoryTypesHistoryAggregationTime = new[] { HistoryType.Last },
+        DownloadingStep = TimeSpan.FromDays(1),
+    };
+
+    public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters)
+    {
+        var items = new List<IHistoryItem>();
+        var interval = requestParameters.Aggregation is HistoryAggregationTime time ? ToInterval(time.Period) : null;
+        if (interval == null)
+            return items;
+
+        this.낿(items, requestParameters.FromTime, requestParameters.ToTime, requestParameters, interval, requestParameters.CancellationToken);
+        return items;
+    }
+
+    /// <summary>
+    /// Loads the candles of the range page by page (each page starts after the last bar received) and adds them as
+    /// bars, oldest first. A failed page ends the load with what was received.
+    /// </summary>
+    protected virtual void 낿(List<IHistoryItem> historyItems, DateTime historyFrom, DateTime historyTo, HistoryRequestParameters requestParameters,
+        string aggregation, CancellationToken cancellationToken)
+    {
+        var start = historyFrom.ToUnixMilliseconds();
+        var end = historyTo.ToUnixMilliseconds();
+        while (start <= end && !cancellationToken.IsCancellationRequested)
+        {
+            var bars = 낙.낙내.낿(this.ApiClient.GetCandlestickDataAsync(requestParameters.SymbolId, aggregation, start, end, BinanceRequestPriority.Medium, cancellationToken), out var error);
+            if (error != null)
+                this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(error.ToString()));
+            if (bars == null || bars.Length == 0)
+                break;
+
+            historyItems.AddRange(bars.Select(this.Factory.낿));
+
+            if (bars.Length < CandlesPerRequest)
+                break;
+            start = bars[^1].OpenTime + 1;
+        }
+    }
+
+    /// <summary>The exchange's name of a candle interval ("1m", "4h", "1d", "1w", "1M"); null for one it has not.</summary>
+    private static string ToInterval(Period period)
+    {
+        var unit = period.BasePeriod switch
+        {
+            BasePeriod.Minute => "m",
+            BasePeriod.Hour => "h",
+            BasePeriod.Day => "d",
+            BasePeriod.Week => "w",
+            BasePeriod.Month => "M",
+            _ => null,
+        };
+        return unit == null ? null : period.PeriodMultiplier + unit;
+    }
+
+    private StreamMetadata[] ToStreams(string symbolId, string[] streams)
+        => streams.Select(stream => new StreamMetadata { Name = symbolId.ToLowerInvariant() + "@" + stream, Topic = stream }).ToArray();
+}

@@ -1,0 +1,145 @@
+namespace 낗;
+
+using BinanceAPI.Clients;
+using BinanceAPI.Clients.Business;
+using BinanceAPI.Clients.Models.ApiLimits;
+using StreamConnectionManager.Models;
+using TradingPlatform.BusinessLayer;
+
+/// <summary>
+/// Connection builder for spot (the base of the minimal spot builder 낗낚 and of margin 낗낺): the spot or testnet
+/// endpoints, spot limits and limiters, the spot clients, the spot message factory and the spot market data vendor.
+/// The trading sub-vendor (SpotTradingVendor on 낗낭) is not in this build, so 냭 builds none.
+/// </summary>
+internal class 낗냴 : 낗납
+{
+    /// <summary>
+    /// The live spot endpoints (REST, and WebSocket without the stream path the base config appends). Their texts are
+    /// hidden strings, the same 낗낚 uses; a run can point the connection at another server here.
+    /// </summary>
+    internal static string RestEndpoint { get; set; } = a.co.냎넉();
+
+    internal static string WssEndpoint { get; set; } = a.co.냎낥();
+
+    public 낗냴(IList<SettingItem> settings)
+        : base(settings)
+    {
+    }
+
+    /// <summary>The key public market data is asked with: none, spot market data needs no key.</summary>
+    private protected virtual string DefaultApiKey => null;
+
+    public override 낙.낙냛 낿()
+    {
+        base.낿();
+
+        var rest = this.낒냺낵.IsTestnet ? BinanceClientConfig.TestnetBaseRestEndpoint : RestEndpoint;
+        var wss = this.낒냺낵.IsTestnet ? BinanceClientConfig.TestnetBaseWssEndpoint : WssEndpoint;
+        this.낒냺낵.BaseMarketDataRestEndpoint = rest;
+        this.낒냺낵.BaseTradingRestEndpoint = rest;
+        this.낒냺낵.BaseMarketDataWssEndpoint = wss;
+        this.낒냺낵.BaseTradingWssEndpoint = wss;
+
+        return this;
+    }
+
+    /// <summary>The exchange's spot stream limits: 5 requests a second, 1024 streams a connection.</summary>
+    public override 낙.낙냛 넌()
+    {
+        this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
+        this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
+
+        return this;
+    }
+
+    /// <summary>Market data and trading share the spot rule, each with its own budget.</summary>
+    public override 낙.낙냛 낰()
+    {
+        this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot);
+        this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot);
+
+        return this;
+    }
+
+    public override 낙.낙냛 낣()
+    {
+        this.낒냺냐 = new BinanceSpotMarketDataClient(new BinanceClientConfig
+        {
+            BaseRestEndpoint = this.낒냺낵.BaseMarketDataRestEndpoint,
+            ApiKey = this.DefaultApiKey,
+            UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
+            SerializerSettings = 낙.낙넊.SerializerSettings,
+        },
+        this.낒냺낓,
+        this.낒냺났);
+
+        return this;
+    }
+
+    public override 낙.낙냛 냯()
+    {
+        this.낒냺냝 = new BinanceSpotTradingClient(new BinanceClientConfig
+        {
+            BaseRestEndpoint = this.낒냺낵.BaseTradingRestEndpoint,
+            ApiKey = this.낒냺낵.ApiKey,
+            SecretKey = this.낒냺낵.SecretKey,
+            UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
+            SerializerSettings = 낙.낙넊.SerializerSettings,
+        },
+        this.낒냺낻,
+        this.낒냺났);
+
+        return this;
+    }
+
+    public override 낙.낙냛 냬()
+    {
+        base.냬();
+
+        this.낒냺냻.VendorName = a.co.넁();
+
+        return this;
+    }
+
+    public override 낙.낙냛 납()
+    {
+        this.낒냺냁 = new 낗냂(this.낒냺냻);
+
+        return this;
+    }
+
+    public override 낙.낙냛 냂()
+    {
+        this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
+        {
+            MaxNativeTicksLoadingPeriod = TimeSpan.FromHours(1),
+            AllowCalculateQuoteAssetVolumePredicate = _ => true,
+        };
+
+        return this;
+    }
+
+    public override 낙.낙냛 낤()
+    {
+        var symbolVendor = new SpotMarketDataVendor(this.낒냺낶)
+        {
+            ApiClient = this.낒냺냐,
+            Context = this.낒냺냻,
+            Factory = this.낒냺냁,
+            ExternalMarketDataVendor = this.낒냺냠,
+            SymbolFiltrationPredicate = this.낿,
+            OrderBookProcessorFactory = this.난,
+        };
+        ((TradingPlatform.BusinessLayer.Integration.IVendor)symbolVendor).Key = a.co.냎냵();
+
+        this.낒냺낔 = symbolVendor;
+        this.낒냺냗 = symbolVendor;
+        this.낒냺냩 = symbolVendor;
+        this.낒냺냿 = symbolVendor;
+
+        return this;
+    }
+
+    /// <summary>The spot trading sub-vendor is not in this build: the connection has no trading.</summary>
+    public override 낙.낙냛 냭() => this;
+}

@@ -1,0 +1,28 @@
+namespace 낙;
+
+using BinanceAPI.Converters;
+using Newtonsoft.Json;
+
+/// <summary>The reading settings the vendor hands its clients and stream adapters: 077's converters.</summary>
+internal static class 낙넊
+{
+    /// <summary>The aggregated-trade converter stands before the trade one (it reads a subclass).</summary>
+    public static JsonSerializerSettings SerializerSettings { get; } = new()
+    {
+        Converters =
+        {
+            new BinanceAggregatedTradeJsonConverter(),
+            new BinanceTradeJsonConverter(),
+            new BinanceAccountBalanceJsonConverter(),
+            new BinanceBarJsonConverter(),
+            new BinanceCancelAllOrdersResultConverter(),
+            new BinanceExecutionJsonConverter(),
+            new BinanceOrderJsonConverter(),
+            new BinanceOrderBookJsonConverter(),
+            new BinanceOrderBookTickerJsonConverter(),
+            new BinancePositionJsonConverter(),
+            new BinancePremiumIndexJsonConverter(),
+            new BinanceTickerJsonConverter(),
+        },
+    };
+}
