@@ -39,15 +39,16 @@ public class BinanceVendorTests
     }
 
     [Fact]
-    public void Connect_is_refused_while_no_connection_components_can_be_built()
+    public void Connect_is_refused_for_the_markets_whose_builders_are_not_in_the_build()
     {
-        var info = BinanceConnections().Single(i => i.Name == "{냠}");
+        // The trading profile is USDT-M futures: its builder stands on bases absent from the sources, so the settings
+        // cannot be turned into components.
+        var info = BinanceConnections().Single(i => i.Name == "{낫}");
         var connection = Core.Instance.Connections.CreateConnection(info, info.Settings);
 
         var result = connection.Connect();
 
-        // No network: "{넀}"; otherwise the settings cannot be turned into components (the builders are not in the
-        // build): "{냹}". Either way nothing connects.
+        // No network: "{넀}"; otherwise no builder: "{냹}". Either way nothing connects.
         Assert.False(result.Success);
         Assert.Contains(result.Message, new[] { "{냹}", "{넀}" });
     }
