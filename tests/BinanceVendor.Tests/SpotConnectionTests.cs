@@ -22,6 +22,10 @@ public sealed class SpotConnectionTests
         Assert.Equal((SymbolType.Crypto, 0.01, 0.0001), (eth.SymbolType, eth.TickSize, eth.LotStep));
         Assert.Contains(fixture.Connection.BusinessObjects.Assets, a => a.Id == "USDT");
         Assert.Contains("GET /api/v3/exchangeInfo", fixture.Server.Requests);
+
+        // Ping asks the exchange's connectivity test.
+        Assert.Equal(PingEnum.Connected, fixture.Connection.Ping().State);
+        Assert.Contains("GET /api/v3/ping", fixture.Server.Requests);
     }
 
     [Fact]
