@@ -11,6 +11,8 @@ public enum ConnectionDependencyBehavior
     SpecifiedConnections = NonNull,
     /// <summary>Depends on the listed connections, all of which it needs connected.</summary>
     AllConnected,
+    /// <summary>The table plugin's name: its rows' connections and its own, all needed connected.</summary>
+    RequireSameSourceForAll = AllConnected,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

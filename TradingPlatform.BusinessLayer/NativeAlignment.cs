@@ -6,4 +6,6 @@ public enum NativeAlignment
     Left,
     Center,
     Right,
+    /// <summary>No alignment of its own (a table column's unlisted content alignment).</summary>
+    Any,
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>Shows the dependent setting only while the parent's value is one of the given values.</summary>
-public class SettingItemRelationVisibility : SettingItemRelation
+public partial class SettingItemRelationVisibility : SettingItemRelation
 {
     public SettingItemRelationVisibility(string parentName, object value)
         : this(parentName, new[] { value })

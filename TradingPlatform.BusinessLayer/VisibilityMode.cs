@@ -15,4 +15,7 @@ public enum VisibilityMode
     Invisible = Hidden,
     VisibleInOnlyEditMode = ALL + 1,
     Advanced,
+    Show = Visible, // the table column settings' names
+    Hide = Hidden,
+    Enabled = Visible,
 }

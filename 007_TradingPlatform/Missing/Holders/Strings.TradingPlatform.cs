@@ -1,7 +1,7 @@
 namespace TradingPlatform.PresentationLayer.Plugins
 {
     /// <summary>Stand-in for the string holder Strings (its texts are absent): each member is a marker made from its name.</summary>
-    internal static class Strings
+    internal static partial class Strings
     {
         public const string Account = "{Strings.Account}";
         public const string Action_description = "{Strings.Action_description}";

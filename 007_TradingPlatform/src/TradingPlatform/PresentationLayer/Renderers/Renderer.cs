@@ -179,7 +179,7 @@ namespace TradingPlatform.PresentationLayer.Renderers
 			TableFilterMenuReady?.Invoke(tableFilterMenu);
 		}
 
-		protected void CallOnDoDragDrop(object[] data)
+		protected void CallOnDoDragDrop(params object[] data)
 		{
 			OnDoDragDrop?.Invoke(data);
 		}

@@ -9,7 +9,7 @@ using TradingPlatform.PresentationLayer.Plugins.CustomActions;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Table
 {
-    public abstract class AlertBase : ICloneable, ICustomizable, IUniqueID, ITableCustomActionContext
+    public abstract partial class AlertBase : ICloneable, ICustomizable, IUniqueID, ITableCustomActionContext
     {
         private static long uniqueId;
         private long executedAlertPeriod = -1;

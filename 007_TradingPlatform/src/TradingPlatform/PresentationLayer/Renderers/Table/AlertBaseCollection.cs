@@ -37,7 +37,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// </summary>
         public void CheckAlerts(object obj, IColumnDefinitionProvider columnDefinitionProvider)
         {
-            var actionsRun = new List<CustomActions.RunActionHandler>();
+            var actionsRun = new List<Plugins.CustomActions.RunActionHandler>();
             List<AlertBase> alertsToRemove = [];
             for (int i = 0; i < this.alerts.Count; i++)
             {

@@ -78,7 +78,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
         public override Plugins.CustomActions.CustomAction CreateActionInstance(Plugins.CustomActions.CustomActionType code, AlertBase alert)
         {
-            return CustomActions.CustomAction.Create(code, alert);
+            return Plugins.CustomActions.CustomAction.Create(code, alert);
         }
     }
 }

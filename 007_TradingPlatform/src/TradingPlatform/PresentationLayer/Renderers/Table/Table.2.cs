@@ -17,19 +17,19 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
     TableHitTestInfo tableHitTestInfo = new TableHitTestInfo();
     try
     {
-      if (this.낒낓넍.Contains(pt))
+      if (this.headerDisplayRectangle.Contains(pt))
       {
         tableHitTestInfo.Zone = TableZone.Header;
-        for (int index = 0; index < this.낒낓냑.Count; ++index)
+        for (int index = 0; index < this._columns.Count; ++index)
         {
-          if (this.columns[index].visible && !this.columns[index].Hidden && this.낒낓냑[index].HeaderDisplayRect.Contains(pt))
+          if (this.columns[index].visible && !this.columns[index].Hidden && this._columns[index].HeaderDisplayRect.Contains(pt))
           {
             tableHitTestInfo.ColumnIndex = index;
             if (this.columns[index].FilterRect.Contains(pt))
               tableHitTestInfo.Zone = TableZone.HeaderFilter;
             else if (Math.Abs(this.columns[index].HeaderDisplayRect.Right - pt.X) <= 3)
               tableHitTestInfo.Zone = TableZone.HeaderGrid;
-            else if (Math.Abs(this.columns[index].HeaderDisplayRect.Left - pt.X) <= 3 && index != this.낒낓넋)
+            else if (Math.Abs(this.columns[index].HeaderDisplayRect.Left - pt.X) <= 3 && index != this.freezedColumnIndex)
             {
               tableHitTestInfo.Zone = TableZone.HeaderGrid;
               TableColumn column = this.GetPreviousVisibleColumn(this.columns[index], TableRowType.Visible);
@@ -41,30 +41,30 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
       }
       else if (this.isVerticalScrollVisible && !this.HideScrollBar)
       {
-        if (this.낒낓널.Contains(pt))
+        if (this.ScrollVThumb.Contains(pt))
           tableHitTestInfo.Zone = TableZone.VerticalScrollActiveZone;
-        else if (this.낒낓냏.Contains(pt))
+        else if (this.ScrollV.Contains(pt))
           tableHitTestInfo.Zone = TableZone.VerticalScroll;
       }
       // This runs even after a header hit, so a horizontal scrollbar overlapping the header area
       // takes precedence.
-      if (this.낒낓냲 && !this.HideScrollBar)
+      if (this._isContentHorisontalScrollbarVisible && !this.HideScrollBar)
       {
-        if (this.낒낓냙.Contains(pt))
+        if (this.ScrollHThumb.Contains(pt))
           tableHitTestInfo.Zone = TableZone.HorizontalScrollActiveZone;
-        else if (this.낒낓냢.Contains(pt))
+        else if (this.ScrollH.Contains(pt))
           tableHitTestInfo.Zone = TableZone.HorizontalScroll;
       }
       if (tableHitTestInfo.Zone == TableZone.Table)
       {
-        for (int index = 0; index < this.낒낓냑.Count; ++index)
+        for (int index = 0; index < this._columns.Count; ++index)
         {
-          if (this.columns[index].visible && !this.columns[index].Hidden && pt.X >= this.낒낓냑[index].HeaderDisplayRect.Left && pt.X <= this.낒낓냑[index].HeaderDisplayRect.Right)
+          if (this.columns[index].visible && !this.columns[index].Hidden && pt.X >= this._columns[index].HeaderDisplayRect.Left && pt.X <= this._columns[index].HeaderDisplayRect.Right)
           {
             tableHitTestInfo.ColumnIndex = index;
             // In Grid resize mode, a point within 3 pixels of a column's right edge is a resize
             // grip inside the body.
-            if (this.resizeColumnType == TableResizeColumnType.Grid && Math.Abs(pt.X - this.낒낓냑[index].HeaderDisplayRect.Right) < 4)
+            if (this.resizeColumnType == TableResizeColumnType.Grid && Math.Abs(pt.X - this._columns[index].HeaderDisplayRect.Right) < 4)
             {
               tableHitTestInfo.Zone = TableZone.Grid;
               break;
@@ -74,12 +74,12 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
         }
         // Rows above the first scrolled row are skipped; a row must be visible, grouped-visible
         // and search-visible to be hit.
-        for (int index = this.GetFirstScrolledRow(); index < this.낒낓냺.Count; ++index)
+        for (int index = this.GetFirstScrolledRow(); index < this.rows.Count; ++index)
         {
-          if (this.낒낓냺[index].Visible && this.낒낓냺[index].VisibleByGrouping && this.낒낓냺[index].VisibleBySearching && this.낒낓냺[index].DisplayRectangle.Contains(pt))
+          if (this.rows[index].Visible && this.rows[index].VisibleByGrouping && this.rows[index].VisibleBySearching && this.rows[index].DisplayRectangle.Contains(pt))
           {
             tableHitTestInfo.RowIndex = index;
-            tableHitTestInfo.GroupedRow = this.낒낓냺[index] is TableGroupRow;
+            tableHitTestInfo.GroupedRow = this.rows[index] is TableGroupRow;
             break;
           }
         }
@@ -112,13 +112,13 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
       // Index 0 is treated like no sticking, since the top row needs no pinning.
       if (this.UseSticking && rowIndex > 0)
       {
-        this.낒낻냞 = this.낒낓냺[rowIndex];
-        this.낒낻냮 = rowIndex;
+        this.stickyRow = this.rows[rowIndex];
+        this.stickyRowIndex = rowIndex;
       }
       else
       {
-        this.낒낻냞 = null;
-        this.낒낻냮 = 0;
+        this.stickyRow = null;
+        this.stickyRowIndex = 0;
       }
     }
     catch
@@ -130,17 +130,17 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
   {
     // Delta is scaled by the row-height factor and the offset is clamped to the range 0 to the
     // maximum scroll value; a redraw is requested only if the offset actually changes.
-    delta = (int) (delta / this.낒낓냩);
-    int y = this.낒낓냠;
-    if (this.낒낓냠 + delta < 0)
+    delta = (int) (delta / this.scrollRowFactor);
+    int y = this.verticalPixelOffset;
+    if (this.verticalPixelOffset + delta < 0)
       y = 0;
-    else if (this.낒낓냠 + delta > this.낒낓낔)
-      y = this.낒낓낔;
+    else if (this.verticalPixelOffset + delta > this.maxVerticalPixelOffset)
+      y = this.maxVerticalPixelOffset;
     else
       y += delta;
-    if (y == this.낒낓냠)
+    if (y == this.verticalPixelOffset)
       return;
-    this.낒낓냠 = y;
+    this.verticalPixelOffset = y;
     this.bg.IsDirty = true;
   }
 
@@ -148,23 +148,23 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
   {
     get
     {
-      return this.낒낻냣;
+      return this.rowsLimit;
     }
     set
     {
-      this.낒낻냣 = value;
+      this.rowsLimit = value;
       int rowsCount = this.GetRowsCount(TableRowType.VisibleByFilter);
-      if (this.낒낻냣 <= 0 || rowsCount <= this.낒낻냣)
+      if (this.rowsLimit <= 0 || rowsCount <= this.rowsLimit)
         return;
-      lock (this.낒낓냨)
+      lock (this.rowsLocker)
       {
         // Trims from the bottom until the filtered row count fits the limit; a limit of zero or
         // less means unlimited and returns early.
-        while (rowsCount > this.낒낻냣)
+        while (rowsCount > this.rowsLimit)
         {
           TableRow lastVisibleRow = this.LastVisibleRow;
-          this.낒낓냨.Remove(lastVisibleRow.item.ItemId);
-          this.낒낓냺.Remove(lastVisibleRow);
+          this.rowsLocker.Remove(lastVisibleRow.item.ItemId);
+          this.rows.Remove(lastVisibleRow);
           lastVisibleRow.Dispose();
           --rowsCount;
         }
@@ -176,10 +176,10 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
   {
     get
     {
-      for (int index = 0; index < this.낒낓냺.Count; ++index)
+      for (int index = 0; index < this.rows.Count; ++index)
       {
-        if (this.낒낓냺[index].Visible)
-          return this.낒낓냺[index];
+        if (this.rows[index].Visible)
+          return this.rows[index];
       }
       return null;
     }
@@ -189,10 +189,10 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
   {
     get
     {
-      for (int index = this.낒낓냺.Count - 1; index >= 0; --index)
+      for (int index = this.rows.Count - 1; index >= 0; --index)
       {
-        if (this.낒낓냺[index].Visible)
-          return this.낒낓냺[index];
+        if (this.rows[index].Visible)
+          return this.rows[index];
       }
       return null;
     }
@@ -205,49 +205,49 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
   public TableRow RemoveItem(string id)
   {
     TableRow tableRow1 = null;
-    lock (this.낒낓냨)
+    lock (this.rowsLocker)
     {
-      if (this.낒낓냨.TryGetValue(id, out tableRow1))
+      if (this.rowsLocker.TryGetValue(id, out tableRow1))
       {
-        this.낒낓냨.Remove(id);
-        this.낒낓냺.Remove(tableRow1);
+        this.rowsLocker.Remove(id);
+        this.rows.Remove(tableRow1);
         if (this.fGroupIndex != -1)
         {
           // The group key must be computed the same way as in AddItem, with the same fallback for
           // a null value, or the group row would not be found.
           string key = tableRow1.cells[this.fGroupIndex].FormattedValue ?? g.qf.냐();
           TableGroupRow tableGroupRow;
-          if (this.낒낻냘.TryGetValue(key, out tableGroupRow))
+          if (this.groupRows.TryGetValue(key, out tableGroupRow))
           {
             tableGroupRow.ChildRows.Remove(tableRow1);
             // A group row is removed and disposed once its last child is gone, so no empty groups
             // remain.
             if (tableGroupRow.ChildRows.Count == 0)
             {
-              this.낒낓냺.Remove(tableGroupRow);
+              this.rows.Remove(tableGroupRow);
               tableGroupRow.Dispose();
-              this.낒낻냘.Remove(key);
+              this.groupRows.Remove(key);
             }
           }
         }
         // While this flag is set, the removal only touches the collections and skips the redraw
         // and scrollbar refresh.
-        if (!this.낒낓날)
+        if (!this.suspendDrawing)
         {
-          if (this.낒낓낸.Contains(id))
+          if (this.selectedItemIds.Contains(id))
           {
-            this.낒낓낸.Remove(id);
-            this.낙();
+            this.selectedItemIds.Remove(id);
+            this.RaiseSelectionChanged();
           }
           // The scrollbar check is deferred and runs later rather than immediately inside the
           // lock.
-          this.낒낻난 = new Action<Table>(this.CheckCurrentScrollBar);
+          this.tableAction = new Action<Table>(this.CheckCurrentScrollBar);
           this.bg.IsDirty = true;
           this.NeedUpdateInfo = true;
         }
         tableRow1.Dispose();
         this.ClearAlertsCache(id);
-        Action action = this.낒낻냤;
+        Action action = this.rowRemoved;
         if (action != null)
           action();
       }
@@ -276,25 +276,25 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
     // the read and the exchange.
     add
     {
-      Action action1 = this.낒낻냤;
+      Action action1 = this.rowRemoved;
       Action action2;
       do
       {
         action2 = action1;
         Action newValue = (Action) Delegate.Combine(action2, value);
-        action1 = Interlocked.CompareExchange<Action>(ref this.낒낻냤, newValue, action2);
+        action1 = Interlocked.CompareExchange<Action>(ref this.rowRemoved, newValue, action2);
       }
       while (action1 != action2);
     }
     remove
     {
-      Action action1 = this.낒낻냤;
+      Action action1 = this.rowRemoved;
       Action action2;
       do
       {
         action2 = action1;
         Action newValue = (Action) Delegate.Remove(action2, value);
-        action1 = Interlocked.CompareExchange<Action>(ref this.낒낻냤, newValue, action2);
+        action1 = Interlocked.CompareExchange<Action>(ref this.rowRemoved, newValue, action2);
       }
       while (action1 != action2);
     }
@@ -307,11 +307,11 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
   {
     get
     {
-      return this.낒낻냡;
+      return this.useVisibleRowsForRowsLimit;
     }
     set
     {
-      this.낒낻냡 = value;
+      this.useVisibleRowsForRowsLimit = value;
     }
   }
 
@@ -323,9 +323,9 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
     TableRow row;
     // A duplicate ItemId keeps the existing row and disposes the incoming item; the call still
     // returns the existing row and asks for a redraw.
-    if (this.낒낓냨.TryGetValue(item.ItemId, out row))
+    if (this.rowsLocker.TryGetValue(item.ItemId, out row))
     {
-      if (!this.낒낓날)
+      if (!this.suspendDrawing)
       {
         this.NeedUpdateInfo = true;
         this.bg.IsDirty = true;
@@ -333,52 +333,52 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
       item.Dispose();
       return row;
     }
-    lock (this.낒낓냨)
+    lock (this.rowsLocker)
     {
       row = new TableRow(item, this);
       try
       {
-        this.ApplyColumns(row, this.낒낻넎);
+        this.ApplyColumns(row, this._columns);
       }
       catch
       {
       }
       row.FillRowByItem(item);
       // The row cap only applies without grouping; with grouping, rows are never evicted here.
-      if (this.fGroupIndex == -1 && this.낒낻냣 > 0)
+      if (this.fGroupIndex == -1 && this.rowsLimit > 0)
       {
         // In stream mode a row hidden by the filter is dropped instead of added, so it never
         // evicts a visible row.
         if (!row.Visible && this.RowAddingBehavior == TableRowAddingBehavior.Stream)
           return null;
-        int num = this.UseVisibleRowsForRowsLimit ? this.GetRowsCount(TableRowType.VisibleByFilter) : this.낒낓냺.Count;
-        if (this.낒낻냣 > 0 && num >= this.낒낻냣)
+        int num = this.UseVisibleRowsForRowsLimit ? this.GetRowsCount(TableRowType.VisibleByFilter) : this.rows.Count;
+        if (this.rowsLimit > 0 && num >= this.rowsLimit)
         {
           // Evicts from the opposite end to where new rows enter: the oldest row is first when
           // appending and last when prepending.
           TableRow firstVisibleRow = this.AddToEnd ? this.FirstVisibleRow : this.LastVisibleRow;
-          this.낒낓냨.Remove(firstVisibleRow.item.ItemId);
-          this.낒낓냺.Remove(firstVisibleRow);
+          this.rowsLocker.Remove(firstVisibleRow.item.ItemId);
+          this.rows.Remove(firstVisibleRow);
           this.ClearAlertsCache(firstVisibleRow.item.ItemId);
           firstVisibleRow.Dispose();
         }
       }
-      this.낒낓냨[item.ItemId] = row;
+      this.rowsLocker[item.ItemId] = row;
       if (this.fGroupIndex == -1)
       {
         if (this.AddToEnd)
-          this.낒낓냺.Add(row);
+          this.rows.Add(row);
         else
-          this.낒낓냺.Insert(0, row);
+          this.rows.Insert(0, row);
       }
       if (this.fGroupIndex != -1)
       {
         string key = row.cells[this.fGroupIndex].FormattedValue ?? g.qf.냐();
         TableGroupRow tableGroupRow;
-        if (this.낒낻냘.TryGetValue(key, out tableGroupRow))
+        if (this.groupRows.TryGetValue(key, out tableGroupRow))
         {
           // Children are inserted in sort order starting just after their group row.
-          this.InsertSorted(row, this.낒낓냺.IndexOf(tableGroupRow) + 1);
+          this.InsertSorted(row, this.rows.IndexOf(tableGroupRow) + 1);
           tableGroupRow.ChildRows.Add(row);
           // A new child inherits the group's expanded state so it stays hidden inside a collapsed
           // group.
@@ -388,35 +388,35 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
         {
           tableGroupRow = new TableGroupRow(this);
           tableGroupRow.GroupValue = key;
-          this.낒낻냘[key] = tableGroupRow;
+          this.groupRows[key] = tableGroupRow;
           if (this.DefaultExpandGroupRow)
             tableGroupRow.Expand();
           // A new group row is placed by the comparer and its first child goes immediately below
           // it.
           int groupIndex = this.InsertSorted(tableGroupRow, 0);
-          this.낒낓냺.Insert(groupIndex + 1, row);
+          this.rows.Insert(groupIndex + 1, row);
           tableGroupRow.ChildRows.Add(row);
           row.VisibleByGrouping = tableGroupRow.Expanded;
         }
       }
     }
-    if (this.UseSticking && this.낒낻냞 != null)
+    if (this.UseSticking && this.stickyRow != null)
     {
       // The search starts at the last known sticky index, so the pinned row is found quickly when
       // rows were only appended after it; -1 means the row is gone and sticking is cleared.
-      int stickyIndex = this.낒낓냺.IndexOf(this.낒낻냞, this.낒낻냮);
+      int stickyIndex = this.rows.IndexOf(this.stickyRow, this.stickyRowIndex);
       if (stickyIndex == -1)
       {
-        this.낒낻냞 = null;
-        this.낒낻냮 = 0;
+        this.stickyRow = null;
+        this.stickyRowIndex = 0;
       }
-      else if (this.낿(ref stickyIndex))
+      else if (this.CorrectScrollPosition(ref stickyIndex))
       {
-        this.낒낻냮 = stickyIndex;
-        this.낒낓냱 = stickyIndex;
+        this.stickyRowIndex = stickyIndex;
+        this.scrollPosition = stickyIndex;
       }
     }
-    if (!this.낒낓날)
+    if (!this.suspendDrawing)
     {
       this.NeedUpdateInfo = true;
       this.bg.IsDirty = true;
@@ -429,32 +429,32 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
   public TableRow FindRow(string itemId)
   {
     TableRow tableRow;
-    this.낒낓냨.TryGetValue(itemId, out tableRow);
+    this.rowsLocker.TryGetValue(itemId, out tableRow);
     return tableRow;
   }
 
   private int InsertSorted(TableRow row, int startIndex)
   {
-    if (this.낒낓냺.Count == 0)
+    if (this.rows.Count == 0)
     {
-      this.낒낓냺.Insert(0, row);
+      this.rows.Insert(0, row);
       return 0;
     }
-    너.너냞 comparer = new 너.너냞(this);
+    TableRowComparer comparer = new TableRowComparer(this);
     int index1 = 0;
     if (startIndex > 0)
       index1 = startIndex;
-    for (int index2 = index1; index2 < this.낒낓냺.Count; ++index2)
+    for (int index2 = index1; index2 < this.rows.Count; ++index2)
     {
-      if (comparer.Compare(row, this.낒낓냺[index2]) < 0)
+      if (comparer.Compare(row, this.rows[index2]) < 0)
       {
-        this.낒낓냺.Insert(index2, row);
+        this.rows.Insert(index2, row);
         return index2;
       }
     }
     // When no element compares greater, the row goes at startIndex rather than at the end, so for
     // a group child it lands directly after its group row.
-    this.낒낓냺.Insert(startIndex, row);
+    this.rows.Insert(startIndex, row);
     return startIndex;
   }
 }

@@ -569,7 +569,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                                             if (tableHistogramItemInfo_cell.Orientation == TableHistogramItemOrientation.Right)
                                                 barRectangle.X += rowRectangle.Width - barRectangle.Width;
 
-                                            gr.FillRectangle(tableHistogramItemInfo_cell.HistogramBrush, barRectangle);
+                                            gr.FillRectangle(tableHistogramItemInfo_cell.brBackColor, barRectangle);
                                         }
                                         else
                                         {

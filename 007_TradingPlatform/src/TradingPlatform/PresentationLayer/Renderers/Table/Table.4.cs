@@ -33,16 +33,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         #region AllowGroupRowEditingInfo
         public event Func<TableGroupRow, int, bool> AllowGroupRowEditingInfo
         {
-            add { this.낒낻낙 += value; }
-            remove { this.낒낻낙 -= value; }
+            add { this.groupRowPredicate += value; }
+            remove { this.groupRowPredicate -= value; }
         }
         #endregion
 
         #region GetValueForGroupRowEditingInfo
         public event Func<TableGroupRow, int, object> GetValueForGroupRowEditingInfo
         {
-            add { this.낒낻낗 += value; }
-            remove { this.낒낻낗 -= value; }
+            add { this.groupRowValueSelector += value; }
+            remove { this.groupRowValueSelector -= value; }
         }
         #endregion
 
@@ -53,7 +53,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             TableItemStyle tableItemStyle;
             if (info.OnlyImageForButton)
             {
-                tableItemStyle = info.CustomGlyphButtonStyle != null ? info.CustomGlyphButtonStyle : this.낒낻넁;
+                tableItemStyle = info.CustomGlyphButtonStyle != null ? info.CustomGlyphButtonStyle : this.commonItemStyle;
                 if (colorDefaultButton)
                 {
                     if (info.IsDisabled)
@@ -64,7 +64,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                     {
                         // Hover is decided by the stored mouse point, so the look updates only
                         // when that point and the drawing are refreshed.
-                        if (rect.Contains(this.낒낓냊))
+                        if (rect.Contains(this.lastPointMove))
                         {
                             g.DrawString(info.ButtonGlyph, Plugins.Resources.Fonts.IconsFont12, new SolidBrush(tableItemStyle.SelectedFontHovered), rect, StringFormatCenterCenter);
 
@@ -83,7 +83,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                     }
                     else
                     {
-                        if (rect.Contains(this.낒낓냊))
+                        if (rect.Contains(this.lastPointMove))
                         {
                             g.DrawString(info.ButtonGlyph, Plugins.Resources.Fonts.IconsFont12, new SolidBrush(tableItemStyle.FontHovered), rect, StringFormatCenterCenter);
                         }
@@ -101,16 +101,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 switch (info.ButtonColor)
                 {
                     case TableEditingInfoButtonColor.Buy:
-                        buttonStyle = this.낒낻낽;
+                        buttonStyle = this.buyBtnStyle;
                         break;
                     case TableEditingInfoButtonColor.Sell:
-                        buttonStyle = this.낒낻냵;
+                        buttonStyle = this.sellBtnStyle;
                         break;
                     case TableEditingInfoButtonColor.Warning:
-                        buttonStyle = this.낒낻냚;
+                        buttonStyle = this.warningBtnStyle;
                         break;
                     default:
-                        buttonStyle = this.낒낻낦;
+                        buttonStyle = this.btnStyle;
                         break;
                 }
 
@@ -123,7 +123,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                     }
                     else
                     {
-                        if (rect.Contains(this.낒낓냊))
+                        if (rect.Contains(this.lastPointMove))
                         {
                             Utils.DrawStringCenterCenter(g, iconRect, text, font, new SolidBrush(buttonStyle.SelectedBackGroundColorHover), new Pen(buttonStyle.SelectedBorderColorHover), buttonStyle.SelectedFontHovered, stringFormat, 1);
 
@@ -142,7 +142,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                     }
                     else
                     {
-                        if (rect.Contains(this.낒낓냊))
+                        if (rect.Contains(this.lastPointMove))
                         {
                             Utils.DrawStringCenterCenter(g, iconRect, text, font, new SolidBrush(buttonStyle.BackGroundColorHover), new Pen(buttonStyle.BorderColorHover), buttonStyle.FontHovered, stringFormat, 1);
 
@@ -160,8 +160,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         #region NoDataMode
         public bool NoDataMode
         {
-            get { return this.낒낻냕; }
-            set { this.낒낻냕 = value; }
+            get { return this.noDataMode; }
+            set { this.noDataMode = value; }
         }
         #endregion
 
@@ -170,16 +170,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             // Integer division gives how many whole rows fit. Example: 400 / 20 = 20, or 19 when
             // the flag is set. The rows are then cleaned against the new count.
-            this.낒낓냔 = this.낒낓냈 / this.낒낓낮 - (this.낒낓냅 ? 1 : 0);
+            this.visibleRowsCount = this.scrollHeight / this.rowHeight - (this.ShowHeaders ? 1 : 0);
             this.CleanRows();
         }
         #endregion
         #region ColumnVisibleChangedHandler
         public void CallColumnVisibleChanged(int index)
         {
-            if (this.낒낓낽 != null)
+            if (this.ColumnVisibleChanged != null)
             {
-                this.낒낓낽(this, index);
+                this.ColumnVisibleChanged(this, index);
             }
         }
         #endregion
@@ -188,31 +188,31 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             get
             {
-                return this.낒낻냀;
+                return this.isEditing;
             }
             set
             {
-                this.낒낻냀 = value;
+                this.isEditing = value;
             }
         }
 
         public event EditItemHandler AfterEditItem
         {
-            add { this.낒낻냴 += value; }
-            remove { this.낒낻냴 -= value; }
+            add { this.editItemHandler += value; }
+            remove { this.editItemHandler -= value; }
         }
 
 
         public event ButtonClickedItemHandler AfterButtonItem
         {
-            add { this.낒낻냖 += value; }
-            remove { this.낒낻냖 -= value; }
+            add { this.buttonClickedItemHandler += value; }
+            remove { this.buttonClickedItemHandler -= value; }
         }
 
         public event Action<TableGroupRow, int> AfterGroupRowButtonItem
         {
-            add { this.낒낻냄 += value; }
-            remove { this.낒낻냄 -= value; }
+            add { this.groupRowAction += value; }
+            remove { this.groupRowAction -= value; }
         }
 
 
@@ -220,9 +220,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             if (applyObj is bool apply)
             {
-                this.낒낻냼 = apply;
+                this.editFlag = apply;
             }
-            if (this.낒낻넄 is Plugin plugin)
+            if (this.secondaryPlugin is Plugin plugin)
             {
                 plugin.Window.Close(PluginClosingContext.Unknown);
             }
@@ -233,7 +233,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             // The apply flag defaults to true for every edit. EndEdit overwrites it only when it
             // is given a bool, so passing any other object keeps the current value.
-            this.낒낻냼 = true;
+            this.editFlag = true;
 
             // The editor window is opened before the null check; the null-conditional check in
             // this condition guards that part.
@@ -245,11 +245,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 var point = this.PointToScreen(cell.DisplayRectangle.X, cell.DisplayRectangle.Y);
                 point.Y -= 2;
 
-                if (this.낒낻냋 != null)
+                if (this.cellValueSelector != null)
                 {
                     // A ProcessCellValueBeforeEdit handler, if present, supplies the value to edit
                     // instead of the raw cell value.
-                    settingItem.Value = this.낒낻냋(cell, row);
+                    settingItem.Value = this.cellValueSelector(cell, row);
                 }
                 else
                 {
@@ -276,11 +276,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
             if (info.ControlType == ControlType.CheckBox)
             {
-                if (this.낒낻냴 != null)
+                if (this.editItemHandler != null)
                 {
                     // The handler receives the toggled value, so cell.Value must be a bool here or
                     // the cast throws.
-                    this.낒낻냴(this, row.item, row.cells.IndexOf(cell), !(bool)cell.Value, -1);
+                    this.editItemHandler(this, row.item, row.cells.IndexOf(cell), !(bool)cell.Value, -1);
                 }
 
                 info.TryExecuteCommand(new TableCommandParameters(this, row, cell.Value));
@@ -290,9 +290,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 // The click raises events only when a link zone was hit; -1 means none.
                 if (cell.QuickTableEditingInfo.ActiveZone != -1)
                 {
-                    if (this.낒낻냖 != null)
+                    if (this.buttonClickedItemHandler != null)
                     {
-                        this.낒낻냖(row.item, row.cells.IndexOf(cell));
+                        this.buttonClickedItemHandler(row.item, row.cells.IndexOf(cell));
                     }
 
                     info.TryExecuteCommand(new TableCommandParameters(this, row, row?.item?.DataObject));
@@ -304,9 +304,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 // press.
                 if (info.IsDrawControl)
                 {
-                    if (this.낒낻냖 != null)
+                    if (this.buttonClickedItemHandler != null)
                     {
-                        this.낒낻냖(row.item, row.cells.IndexOf(cell));
+                        this.buttonClickedItemHandler(row.item, row.cells.IndexOf(cell));
                     }
 
                     info.TryExecuteCommand(new TableCommandParameters(this, row, row?.item?.DataObject));
@@ -333,9 +333,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 // group-row event with a null value.
                 if (info.IsDrawControl)
                 {
-                    if (this.낒낻냄 != null)
+                    if (this.groupRowAction != null)
                     {
-                        this.낒낻냄(row, index);
+                        this.groupRowAction(row, index);
                     }
 
                     info.TryExecuteCommand(new TableCommandParameters(this, row, null));
@@ -345,9 +345,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             {
                 if (info.IsDrawControl)
                 {
-                    if (this.낒낻냄 != null)
+                    if (this.groupRowAction != null)
                     {
-                        this.낒낻냄(row, index);
+                        this.groupRowAction(row, index);
                     }
 
                     info.TryExecuteCommand(new TableCommandParameters(this, row, null));
@@ -363,8 +363,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
         public event Func<TableCell, TableRow, object> ProcessCellValueBeforeEdit
         {
-            add { this.낒낻냋 += value; }
-            remove { this.낒낻냋 -= value; }
+            add { this.cellValueSelector += value; }
+            remove { this.cellValueSelector -= value; }
         }
 
         #endregion
@@ -374,7 +374,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             // The row lookup is replaced before rows are disposed, so lookups no longer find rows
             // that are being torn down.
-            this.낒낓냨 = new Dictionary<string, TableRow>();
+            this.rowsLocker = new Dictionary<string, TableRow>();
             if (this.IsEditing)
             {
                 this.EndEdit(false);
@@ -384,9 +384,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             SuspendDrawing = true;
             try
             {
-                for (var i = 0; i < this.낒낓냺.Count; i++)
+                for (var i = 0; i < this.rows.Count; i++)
                 {
-                    this.낒낓냺[i].Dispose();
+                    this.rows[i].Dispose();
                 }
             }
             catch { }
@@ -395,17 +395,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             {
                 alerts.ClearCache();
             }
-            this.낒낓냺.Clear();
-            this.낒낓냱 = 0;
-            this.낒낻냘.Clear();
-            this.낒낓넑.Clear();
+            this.rows.Clear();
+            this.scrollPosition = 0;
+            this.groupRows.Clear();
+            this.lastVisibleRows.Clear();
             SuspendDrawing = false;
             bg.IsDirty = true;
             NeedUpdateInfo = true;
             this.LastMouseDownInfo = null;
-            this.낒낻냞 = null;
-            this.낒낻냮 = 0;
-            this.낒낻냤?.Invoke();
+            this.stickyRow = null;
+            this.stickyRowIndex = 0;
+            this.rowRemoved?.Invoke();
         }
 
         public void Initialize(TableItem item, object app)
@@ -414,7 +414,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             // Rows are cleared before the columns. A null item leaves the table with no rows and
             // no columns.
             ClearAll();
-            this.낒낓냑.Clear();
+            this._columns.Clear();
 
             if (item is null)
             {
@@ -429,7 +429,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 this.ColumnDefinitions[i] = definition;
                 // Display order starts equal to definition order.
                 TableColumn tcolumn = new TableColumn(this, definition) { DisplayIndex = i };
-                this.낒낓냑.Add(tcolumn);
+                this._columns.Add(tcolumn);
             }
 
             // These refreshes depend on the columns just built, so they must follow the loop.
@@ -514,8 +514,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
         public event QuickTableBeforeScrollingHandler BeforeScrollingRow
         {
-            add { this.낒낻낟 += value; }
-            remove { this.낒낻낟 -= value; }
+            add { this.beforeScrollingHandler += value; }
+            remove { this.beforeScrollingHandler -= value; }
         }
 
 
@@ -528,26 +528,26 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
             // Scanning happens only for the last row or for a row not in the displayed set.
             // Otherwise the row is assumed to be on screen already.
-            if ((this.낒낓냺.IndexOf(row) == this.낒낓냺.Count - 1) || !this.낒낓넑.Contains(row))
+            if ((this.rows.IndexOf(row) == this.rows.Count - 1) || !this.lastVisibleRows.Contains(row))
             {
                 int visibleRowCount = 0;
                 TableGroupRow lastGroupRow = null;
 
-                for (int i = 0; i < this.낒낓냺.Count; i++)
+                for (int i = 0; i < this.rows.Count; i++)
                 {
-                    if (this.낒낓냺[i] is TableGroupRow groupRow)
+                    if (this.rows[i] is TableGroupRow groupRow)
                     {
                         lastGroupRow = groupRow;
                     }
                     // Counts visible rows up to and including the target, so targetRowIndex is its
                     // zero-based position among visible rows. If the row is absent, the count is
                     // the total number of visible rows.
-                    if (this.낒낓냺[i].Visible && this.낒낓냺[i].VisibleByGrouping)
+                    if (this.rows[i].Visible && this.rows[i].VisibleByGrouping)
                     {
                         visibleRowCount++;
                     }
 
-                    if (this.낒낓냺[i] == row)
+                    if (this.rows[i] == row)
                     {
                         break;
                     }
@@ -564,16 +564,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 // that sets Processed. The argument tells it whether the scroll goes upward.
                 if (GroupIndex == -1)
                 {
-                    if (targetRowIndex < this.낒낓냱)
+                    if (targetRowIndex < this.scrollPosition)
                     {
                         QuickTableScrollingParams args = null;
-                        this.낒낻낟?.Invoke(this, args = new QuickTableScrollingParams(true));
+                        this.beforeScrollingHandler?.Invoke(this, args = new QuickTableScrollingParams(true));
                         if (args == null || !args.Processed)
                         {
                             int rowStartPosition = targetRowIndex;
                             if (IsCorrectPosition(ref rowStartPosition))
                             {
-                                this.낒낓냱 = rowStartPosition;
+                                this.scrollPosition = rowStartPosition;
                                 bg.IsDirty = true;
                             }
                         }
@@ -581,17 +581,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                     else
                     {
                         QuickTableScrollingParams args = null;
-                        this.낒낻낟?.Invoke(this, args = new QuickTableScrollingParams(false));
+                        this.beforeScrollingHandler?.Invoke(this, args = new QuickTableScrollingParams(false));
                         if (args == null || !args.Processed)
                         {
                             // Scrolls so the target ends up as the last row in the window.
                             // Example: target 30 with 10 rows per page gives start 21, so rows 21
                             // to 30 show. When the first flag is off and the second is on, 2 is
                             // added instead of 1, which shifts the window one row further.
-                            var rowStartPosition = targetRowIndex - this.낒낓냔 + ((!this.낒낓낖 && this.낒낓넊) ? 2 : 1);
+                            var rowStartPosition = targetRowIndex - this.visibleRowsCount + ((!this.IsIncludeTotalInScrollRender && this.showTotal) ? 2 : 1);
                             if (IsCorrectPosition(ref rowStartPosition))
                             {
-                                this.낒낓냱 = rowStartPosition;
+                                this.scrollPosition = rowStartPosition;
                                 bg.IsDirty = true;
                             }
                         }
@@ -600,11 +600,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 else
                 {
                     var targetIndex = targetRowIndex;
-                    if (targetIndex < this.낒낓냱)
+                    if (targetIndex < this.scrollPosition)
                     {
                         if (IsCorrectPosition(ref targetIndex))
                         {
-                            this.낒낓냱 = targetIndex;
+                            this.scrollPosition = targetIndex;
                             bg.IsDirty = true;
                         }
                     }
@@ -613,10 +613,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                         targetIndex = targetIndex + 1;
                         // This reduces to targetIndex - rows per page, computed after the +1
                         // above. Example: target 30 with 10 rows per page gives start 21.
-                        var rowStartPosition = this.낒낓냱 + (targetIndex - this.낒낓냱 - this.낒낓냔);
+                        var rowStartPosition = this.scrollPosition + (targetIndex - this.scrollPosition - this.visibleRowsCount);
                         if (IsCorrectPosition(ref rowStartPosition))
                         {
-                            this.낒낓냱 = rowStartPosition;
+                            this.scrollPosition = rowStartPosition;
                             bg.IsDirty = true;
                         }
                     }
@@ -635,17 +635,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         private bool IsCorrectPosition(ref int position)
         {
             // One extra trailing slot is allowed for each of these flag conditions.
-            var val = !this.낒낓낖 && this.낒낓넊 ? 1 : 0;
-            if (this.낒낓냲)
+            var val = !this.IsIncludeTotalInScrollRender && this.showTotal ? 1 : 0;
+            if (this._isContentHorisontalScrollbarVisible)
             {
                 val++;
             }
 
-            // Keeps the window from running past the end. Example: 낒낓넃 = 50, val = 1 and 10 rows
+            // Keeps the window from running past the end. Example: scrollRange = 50, val = 1 and 10 rows
             // per page turn a requested start of 45 into 41.
-            if (position + this.낒낓냔 >= this.낒낓넃 + val)
+            if (position + this.visibleRowsCount >= this.scrollRange + val)
             {
-                position = this.낒낓넃 + val - this.낒낓냔;
+                position = this.scrollRange + val - this.visibleRowsCount;
             }
 
             if (position < 0)
@@ -655,7 +655,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
             // Returns true only when the clamped start differs from the current one, so callers
             // skip the redraw when nothing moves.
-            return this.낒낓냱 != position;
+            return this.scrollPosition != position;
         }
         #endregion
 
@@ -663,36 +663,36 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
         private void CleanSortedSymbols()
         {
-            if (this.낒낓낸.Count == 0)
+            if (this.selectedItemIds.Count == 0)
             {
                 return;
             }
 
             // With no rows left, every sorted symbol is dropped at once.
-            if (this.낒낓냨.Count == 0)
+            if (this.rowsLocker.Count == 0)
             {
-                this.낒낓낸.Clear();
+                this.selectedItemIds.Clear();
             }
             else
             {
                 List<string> areRemoved = new List<string>();
-                for (int i = 0; i < this.낒낓낸.Count; i++)
+                for (int i = 0; i < this.selectedItemIds.Count; i++)
                 {
-                    if (!this.낒낓냨.ContainsKey(this.낒낓낸[i]))
+                    if (!this.rowsLocker.ContainsKey(this.selectedItemIds[i]))
                     {
-                        areRemoved.Add(this.낒낓낸[i]);
+                        areRemoved.Add(this.selectedItemIds[i]);
                     }
                 }
                 // Removal happens in a second pass so the list is not changed while it is being
                 // scanned.
                 for (int i = 0; i < (areRemoved as IList<string>).Count; i++)
                 {
-                    this.낒낓낸.Remove(areRemoved[i]);
+                    this.selectedItemIds.Remove(areRemoved[i]);
                 }
             }
 
             // Rows are rebuilt unless this flag suppresses it.
-            if (!this.낒낻낰)
+            if (!this.suppressAddRows)
             {
                 AddRows();
             }
@@ -705,18 +705,18 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             try
             {
                 // No sorting happens without a sort column, or while the flag is set.
-                if ((this.SortIndex == -1) || this.낒낓날)
+                if ((this.SortIndex == -1) || this.suspendDrawing)
                 {
                     return;
                 }
-                lock (this.낒낓냨)
+                lock (this.rowsLocker)
                 {
                     // The sorted list is a new list that replaces the old one, so code holding the
                     // old list keeps the unsorted order. The table is marked dirty even when
                     // sorting fails.
-                    var sortedRows = new List<TableRow>(this.낒낓냺.ToArray());
+                    var sortedRows = new List<TableRow>(this.rows.ToArray());
                     sortedRows.Sort(new TableRowComparer(this));
-                    this.낒낓냺 = sortedRows;
+                    this.rows = sortedRows;
                 }
             }
             catch { }
@@ -735,9 +735,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             int counter = 0;
             if (rowType == TableRowType.Visible)
             {
-                for (int i = 0; i < this.낒낓냺.Count; i++)
+                for (int i = 0; i < this.rows.Count; i++)
                 {
-                    if (this.낒낓냺[i].Visible && this.낒낓냺[i].VisibleByGrouping && this.낒낓냺[i].VisibleBySearching)
+                    if (this.rows[i].Visible && this.rows[i].VisibleByGrouping && this.rows[i].VisibleBySearching)
                     {
                         counter++;
                     }
@@ -745,9 +745,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             }
             else if (rowType == TableRowType.VisibleByFilter)
             {
-                for (int i = 0; i < this.낒낓냺.Count; i++)
+                for (int i = 0; i < this.rows.Count; i++)
                 {
-                    if (this.낒낓냺[i].Visible)
+                    if (this.rows[i].Visible)
                     {
                         counter++;
                     }
@@ -755,9 +755,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             }
             else if (rowType == TableRowType.Displayed)
             {
-                for (int i = 0; i < this.낒낓냺.Count; i++)
+                for (int i = 0; i < this.rows.Count; i++)
                 {
-                    if (this.낒낓냺[i].IsDisplayed)
+                    if (this.rows[i].IsDisplayed)
                     {
                         counter++;
                     }
@@ -765,9 +765,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             }
             else if (rowType == TableRowType.CountFiltered)
             {
-                for (int i = 0; i < this.낒낓냺.Count; i++)
+                for (int i = 0; i < this.rows.Count; i++)
                 {
-                    if (this.낒낓냺[i] is not TableGroupRow && this.낒낓냺[i].Visible && this.낒낓냺[i].VisibleBySearching)
+                    if (this.rows[i] is not TableGroupRow && this.rows[i].Visible && this.rows[i].VisibleBySearching)
                     {
                         counter++;
                     }
@@ -779,9 +779,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
         public void FillNewVisibleColumn(int index, bool checkAlert)
         {
-            for (int i = 0; i < this.낒낓냺.Count; i++)
+            for (int i = 0; i < this.rows.Count; i++)
             {
-                TableRow row = this.낒낓냺[i];
+                TableRow row = this.rows[i];
                 if (row is not TableGroupRow)
                 {
                     // Only the newly shown column is refilled, and group rows are skipped.
@@ -795,9 +795,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             int tableWidth = 0;
             try
             {
-                for (int j = 0; j < this.낒낓냑.Count; j++)
+                for (int j = 0; j < this._columns.Count; j++)
                 {
-                    TableColumn column = this.낒낓냑[j];
+                    TableColumn column = this._columns[j];
                     if (!column.Hidden && column.visible)
                     {
                         // Each width is the widest text plus 20 pixels of padding. Example: a
@@ -805,11 +805,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                         // columns keep their width and are not added to the total.
                         int maxWidth = (int)g.MeasureString(column.HeaderText, column.Font ?? Font).Width + 20;
 
-                        if (this.낒낓냺.Count > 0)
+                        if (this.rows.Count > 0)
                         {
-                            for (int i = 0; i < this.낒낓냺.Count; i++)
+                            for (int i = 0; i < this.rows.Count; i++)
                             {
-                                var row = this.낒낓냺[i];
+                                var row = this.rows[i];
                                 if (row is not TableGroupRow && row.Visible)
                                 {
                                     // cells is indexed by the column's position in the column
@@ -832,7 +832,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             catch { }
             // The flag is cleared even when measuring throws. A failure partway leaves earlier
             // columns resized.
-            this.낒낓냟 = false;
+            this.isAutoSizeDirty = false;
             return tableWidth;
         }
 
@@ -840,7 +840,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         public void AutoWidth()
         {
             // This only requests sizing; the measuring is deferred to the next draw.
-            this.낒낻냆 = true;
+            this.autoWidthRequested = true;
             bg.IsDirty = true;
         }
         #endregion

@@ -91,17 +91,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             // The string formats below differ only in horizontal alignment: near, center and far.
             // All three are single-line and trim with an ellipsis.
-            낒낓낸 = new List<string>();
+            selectedItemIds = new List<string>();
             DisposeItemOnRemove = true;
-            낒낻낷 = window.ClipboardManager;
+            clipboardManager = window.ClipboardManager;
             this.AttachNativeControl(NativeControl);
-            낒낓냋 = new ScrollAnimationRenderer(OnScrollAnimationStep);
+            scrollAnimationRenderer = new ScrollAnimationRenderer(OnScrollAnimationStep);
             ShowGrid = TableGridType.Horizontal;
-            낒낓냉 = new StringFormat { LineAlignment = StringAlignment.Center, Alignment = StringAlignment.Near, FormatFlags = StringFormatFlags.NoWrap, Trimming = StringTrimming.EllipsisCharacter };
-            낒낓냰 = new StringFormat { LineAlignment = StringAlignment.Center, Alignment = StringAlignment.Center, FormatFlags = StringFormatFlags.NoWrap, Trimming = StringTrimming.EllipsisCharacter };
-            낒낓넆 = new StringFormat { LineAlignment = StringAlignment.Center, Alignment = StringAlignment.Far, FormatFlags = StringFormatFlags.NoWrap, Trimming = StringTrimming.EllipsisCharacter };
-            Font = Fonts.TableDefault;
-            GlyphsFont = new Font(Fonts.IconsFont9.FontFamily, Font.Size);
+            StringFormatLeftCenter = new StringFormat { LineAlignment = StringAlignment.Center, Alignment = StringAlignment.Near, FormatFlags = StringFormatFlags.NoWrap, Trimming = StringTrimming.EllipsisCharacter };
+            StringFormatCenter = new StringFormat { LineAlignment = StringAlignment.Center, Alignment = StringAlignment.Center, FormatFlags = StringFormatFlags.NoWrap, Trimming = StringTrimming.EllipsisCharacter };
+            StringFormatRightCenter = new StringFormat { LineAlignment = StringAlignment.Center, Alignment = StringAlignment.Far, FormatFlags = StringFormatFlags.NoWrap, Trimming = StringTrimming.EllipsisCharacter };
+            Font = Resources.Fonts.TableDefault;
+            GlyphsFont = new Font(Resources.Fonts.IconsFont9.FontFamily, Font.Size);
             HeaderContextMenu = new NativeContextMenu(Array.Empty<NativeMenuItem>()) { MenuType = ContextMenuType.Text };
             OnThemeChanged();
             SelectedForeColor = Application.Instance.Themes.SelectedTheme.AccentTextColor;
@@ -151,8 +151,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
         public virtual Color BackColor
         {
-            get { return 낒낻낺; }
-            set { 낒낻낺 = value; }
+            get { return backColor; }
+            set { backColor = value; }
         }
 
         /// <summary>
@@ -290,8 +290,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             StringFormatCenterCenter = new StringFormat { Alignment = StringAlignment.Center, LineAlignment = StringAlignment.Center };
             // This runs once per type, so every table shares one processor, which is started here.
-            낒낻날 = new ActionBufferedProcessor();
-            낒낻날.Start();
+            actionProcessor = new ActionBufferedProcessor();
+            actionProcessor.Start();
         }
 
         #region Methods
@@ -302,10 +302,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
             // This flag stops the method running again while a pass is already under way. The
             // finally block clears it even when the pass throws.
-            if (낒낻남)
+            if (groupStateFlag)
                 return;
 
-            낒낻남 = true;
+            groupStateFlag = true;
             try
             {
 
@@ -335,7 +335,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             catch { }
             finally
             {
-                낒낻남 = false;
+                groupStateFlag = false;
             }
         }
 
@@ -431,7 +431,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
             //add totaling columns
             totalingColumns.Clear();
-            if (낒낓넊)
+            if (showTotal)
             {
                 for (int i = 0; i < _columns.Count; i++)
                 {
@@ -483,7 +483,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                         // field. For example, if row 1 is hidden and the field is 2, the visible
                         // rows are 0, 2 and 3, and the result is 3. If there are too few visible
                         // rows, the result stays 0.
-                        if (result == 낒낓냱)
+                        if (result == scrollPosition)
                         {
                             row = n;
                             break;

@@ -462,8 +462,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                             ConditionObject conditionObject = new ConditionObject() { value = condition?.ConditionValue?.ToString() };
                             conditionObject.UpdateValues();
 
-                            var column = alert.Columns.FirstOrDefault(x => x.ColumnHeaderName == conditionObject.columnName1);
-                            var column2 = alert.Columns.FirstOrDefault(x => x.ColumnHeaderName == conditionObject.columnName2);
+                            var column = alert.Columns.FirstOrDefault(x => x.ColumnHeaderName == condition?.Column?.Key);
+                            var column2 = alert.Columns.FirstOrDefault(x => x.ColumnHeaderName == condition?.Column2?.Key);
 
                             // A condition whose first column is not in the alert's column list is
                             // dropped silently. A group can end up with no conditions, but it is
@@ -511,7 +511,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             {
                 // Any failure is logged and swallowed; alerts already merged before the failure
                 // stay changed.
-                Core.Instance.Loggers.Log(ex, method: Strings.SetAlertsData);
+                Core.Instance.Loggers.Log(ex, message: Strings.SetAlertsData);
             }
         }
     }

@@ -128,7 +128,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             try
             {
                 string text = GroupsSetting.HeaderDefault;
-                int indexCount = 낒낓냨.Count;
+                int indexCount = rowsLocker.Count;
                 text = GroupsSetting.HeaderPrefix + indexCount.ToString() + GroupsSetting.HeaderSuffix;
 
                 int rIndex = GetRowsCount(TableRowType.CountFiltered);
@@ -138,7 +138,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 bool filterAlertEnabled = filterAlert != null && filterAlert.Enabled;
                 bool searchAlertEnabled = searchAlert != null && searchAlert.Enabled;
                 bool alert = filterAlertEnabled || searchAlertEnabled;
-                string extendedText = GroupsSetting.HeaderPrefix + (rIndex.ToString() + GroupsSetting.HeaderSeparator +  낒낓냨.Count.ToString()).ToString() + GroupsSetting.HeaderSuffix;
+                string extendedText = GroupsSetting.HeaderPrefix + (rIndex.ToString() + GroupsSetting.HeaderSeparator +  rowsLocker.Count.ToString()).ToString() + GroupsSetting.HeaderSuffix;
                 return alert ? extendedText : text;
 
             }
@@ -155,19 +155,19 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             {
                 // Returning early on an empty selection avoids toggling drawing off and marking
                 // the render context dirty for nothing.
-                if (낒낓낸.Count == 0)
+                if (selectedItemIds.Count == 0)
                 {
                     return;
                 }
                 SuspendDrawing = true;
-                for (int index = 0; index < 낒낓낸.Count; index++)
+                for (int index = 0; index < selectedItemIds.Count; index++)
                 {
-                    RemoveItem(낒낓낸[index]);
+                    RemoveItem(selectedItemIds[index]);
                 }
                 // Drawing is suspended only around the removals. If RemoveItem throws, the catch
                 // logs the error and leaves SuspendDrawing true and the selection uncleared.
                 SuspendDrawing = false;
-                낒낓낸.Clear();
+                selectedItemIds.Clear();
                 RenderContext.IsDirty = true;
             }
             catch (Exception ex)
@@ -530,14 +530,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                             NativeMenuItem collapse = new NativeMenuItem
                             {
                                 Text = loc._(GroupsSetting.CollapseAll),
-                                Enabled = 낒낻냘.Values.FirstOrDefault(gr => gr.Expanded) != null,
+                                Enabled = groupRows.Values.FirstOrDefault(gr => gr.Expanded) != null,
                                 Action = (i) =>
                                 {
-                                    foreach (TableGroupRow row in 낒낻냘.Values)
+                                    foreach (TableGroupRow row in groupRows.Values)
                                     {
                                         if (row.Expanded)
                                         {
-                                            row.Expanded = false;
+                                            row.Collapse();
                                         }
                                     }
                                     // After the Expanded flags change, regrouping and updating
@@ -551,14 +551,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                             NativeMenuItem expand = new NativeMenuItem
                             {
                                 Text = loc._(GroupsSetting.ExpandAll),
-                                Enabled = 낒낻냘.Values.FirstOrDefault(gr => !gr.Expanded) != null,
+                                Enabled = groupRows.Values.FirstOrDefault(gr => !gr.Expanded) != null,
                                 Action = (i) =>
                                 {
-                                    foreach (TableGroupRow row in 낒낻냘.Values)
+                                    foreach (TableGroupRow row in groupRows.Values)
                                     {
                                         if (!row.Expanded)
                                         {
-                                            row.Expanded = true;
+                                            row.Expand();
                                         }
                                     }
                                     Regroup();

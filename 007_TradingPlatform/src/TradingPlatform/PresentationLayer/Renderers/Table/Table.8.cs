@@ -108,7 +108,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// </summary>
         protected void CallHeaderContextMenuReady(Plugins.NativeContextMenu nativeContextMenu)
         {
-            this._headerContextMenuReady?.Invoke(nativeContextMenu);
+            this.HeaderContextMenuReady?.Invoke(nativeContextMenu);
         }
 
         /// <summary>
@@ -332,7 +332,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// </summary>
         private void ButtonHeaderPluginMenuClicked(Plugins.NativeMenuItem nativeMenuItem)
         {
-            this._builtinContextMenu?.Invoke();
+            this.OnSettingsContextMenuClick?.Invoke();
         }
         #endregion
 

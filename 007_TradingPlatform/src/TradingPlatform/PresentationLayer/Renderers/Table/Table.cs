@@ -528,14 +528,14 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 		}
 		UpdateSortedColumns();
 		bg.IsDirty = true;
-		columnDisplayIndexChanged?.Invoke(this, column1.index);
+		ColumnDisplayIndexChanged?.Invoke(this, column1.index);
 	}
 
 	protected virtual void ApplyNewColumnWidth(int ActiveColumnIndex, double newW, double change)
 	{
 		tableColumns[ActiveColumnIndex].Width = newW;
 		CorrectColumnsWidth(change);
-		columnWidthChanged?.Invoke(this, ActiveColumnIndex);
+		ColumnWidthChanged?.Invoke(this, ActiveColumnIndex);
 		bg.IsDirty = true;
 	}
 
@@ -693,7 +693,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 
 	private void RaiseSelectionChanged()
 	{
-		selectionChanged?.Invoke(this, null);
+		SelectionChanged?.Invoke(this, null);
 	}
 
 	protected void OnMouseDown(NativeMouseEventArgs e)
@@ -837,7 +837,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 			{
 				TableEditingInfo value = null;
 				bool canEdit = (int)mouseArgs.Button == 1048576 && GroupRowCellsEditingInfo.TryGetValue(hitInfo.ColumnIndex, out value);
-				if (canEdit && canEditGroupRowCell != null && !canEditGroupRowCell(tableGroupRow, hitInfo.ColumnIndex))
+				if (canEdit && groupRowPredicate != null && !groupRowPredicate(tableGroupRow, hitInfo.ColumnIndex))
 				{
 					canEdit = false;
 				}
@@ -879,7 +879,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 				}
 				// Expanding or collapsing changes the row count, so the scrollbar is rechecked
 				// afterwards.
-				pendingTableAction = CheckCurrentScrollBar;
+				tableAction = CheckCurrentScrollBar;
 			}
 			else
 			{
@@ -940,7 +940,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 				{
 					selectedItemIds.Add(tableRows[hitInfo.RowIndex].item.ItemId);
 				}
-				cellClick?.Invoke(this, hitInfo.ColumnIndex, hitInfo.RowIndex);
+				CellClicked?.Invoke(this, hitInfo.ColumnIndex, hitInfo.RowIndex);
 				// Editing starts only for the button checked here, on a cell in a column.
 				if (hitInfo.ColumnIndex == -1 || (int)mouseArgs.Button != 1048576)
 				{

@@ -38,7 +38,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             this.ID = Interlocked.Increment(ref idCounter);
         }
 
-        public TableAlertCondition(int ColumnIndex, TableConditionType Type, string Value, int offset, int column2Index, int offset2)
+        public TableAlertCondition(int ColumnIndex, TableConditionType Type, string Value, int offset = 0, int column2Index = -1, int offset2 = 0)
         {
             this.ColumnIndex = ColumnIndex;
             this.Column2Index = column2Index;

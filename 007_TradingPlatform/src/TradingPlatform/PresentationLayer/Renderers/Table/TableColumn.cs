@@ -463,12 +463,12 @@ public class TableColumn : IDisposable, ICustomizable
 						// Text conditions use the live position from IndexOf, while numeric and
 						// date conditions use the cached Index; the two agree only while the
 						// cached index is current, so call RecalIndex after columns are reordered.
-						result.Add(new TableAlertCondition(table.columns.IndexOf(this), TradingPlatform.BusinessLayer.Utils.TableConditionType.Is, item));
+						result.Add(new TableAlertCondition(table.columns.IndexOf(this), TradingPlatform.BusinessLayer.TableConditionType.Is, item));
 					}
 				}
 				if (tableStringFilterMenu.FilterString != null)
 				{
-					result.Add(new TableAlertCondition(table.columns.IndexOf(this), TradingPlatform.BusinessLayer.Utils.TableConditionType.Contains, tableStringFilterMenu.FilterString));
+					result.Add(new TableAlertCondition(table.columns.IndexOf(this), TradingPlatform.BusinessLayer.TableConditionType.Contains, tableStringFilterMenu.FilterString));
 				}
 			}
 			break;
@@ -477,11 +477,11 @@ public class TableColumn : IDisposable, ICustomizable
 			{
 				if (tableNumberFilterMenu.MoreEqualThan.HasValue)
 				{
-					result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.Utils.TableConditionType.MoreEqualThan, tableNumberFilterMenu.MoreEqualThan.Value.ToString()));
+					result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.TableConditionType.MoreEqualThan, tableNumberFilterMenu.MoreEqualThan.Value.ToString()));
 				}
 				if (tableNumberFilterMenu.LessThan.HasValue)
 				{
-					result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.Utils.TableConditionType.LessThan, tableNumberFilterMenu.LessThan.Value.ToString()));
+					result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.TableConditionType.LessThan, tableNumberFilterMenu.LessThan.Value.ToString()));
 				}
 			}
 			break;
@@ -495,10 +495,10 @@ public class TableColumn : IDisposable, ICustomizable
 				// Both date conditions are always added, even with an unset bound, in which case
 				// the value text is empty; this list is therefore never empty for a date menu and
 				// never returns null here.
-				result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.Utils.TableConditionType.LessThan, endText));
+				result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.TableConditionType.LessThan, endText));
 				DateTime? startUtc = tableDateFilterMenu.StartDate.HasValue ? TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.ConvertFromSelectedTimeZoneToUTC(tableDateFilterMenu.StartDate.Value) : null;
 				string startText = tableDateFilterMenu.StartDate.HasValue ? startUtc.Value.ToString(g.qf.냁()) : string.Empty;
-				result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.Utils.TableConditionType.MoreThan, startText));
+				result.Add(new TableAlertCondition(Index, TradingPlatform.BusinessLayer.TableConditionType.MoreThan, startText));
 			}
 			break;
 		default:
@@ -588,11 +588,11 @@ public class TableColumn : IDisposable, ICustomizable
 				decimal? lessThan = null;
 				// Numeric bounds are stored as strings and parsed back; text that fails to parse
 				// leaves that bound unset instead of raising.
-				if (hashtable2.ContainsKey(TradingPlatform.BusinessLayer.Utils.TableConditionType.LessThan) && decimal.TryParse(hashtable2[TradingPlatform.BusinessLayer.Utils.TableConditionType.LessThan] as string, out var lessValue))
+				if (hashtable2.ContainsKey(TradingPlatform.BusinessLayer.TableConditionType.LessThan) && decimal.TryParse(hashtable2[TradingPlatform.BusinessLayer.TableConditionType.LessThan] as string, out var lessValue))
 				{
 					lessThan = lessValue;
 				}
-				if (hashtable2.ContainsKey(TradingPlatform.BusinessLayer.Utils.TableConditionType.MoreEqualThan) && decimal.TryParse(hashtable2[TradingPlatform.BusinessLayer.Utils.TableConditionType.MoreEqualThan] as string, out var moreValue))
+				if (hashtable2.ContainsKey(TradingPlatform.BusinessLayer.TableConditionType.MoreEqualThan) && decimal.TryParse(hashtable2[TradingPlatform.BusinessLayer.TableConditionType.MoreEqualThan] as string, out var moreValue))
 				{
 					moreEqualThan = moreValue;
 				}
@@ -609,11 +609,11 @@ public class TableColumn : IDisposable, ICustomizable
 				Hashtable hashtable3 = column.QuickTable.TextBoxColumn_ValuesNeeded(column.Index);
 				DateTime? startDate = null;
 				DateTime? endDate = null;
-				if (hashtable3.ContainsKey(TradingPlatform.BusinessLayer.Utils.TableConditionType.MoreThan) && DateTime.TryParse(hashtable3[TradingPlatform.BusinessLayer.Utils.TableConditionType.MoreThan] as string, out var startValue))
+				if (hashtable3.ContainsKey(TradingPlatform.BusinessLayer.TableConditionType.MoreThan) && DateTime.TryParse(hashtable3[TradingPlatform.BusinessLayer.TableConditionType.MoreThan] as string, out var startValue))
 				{
 					startDate = TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone(startValue);
 				}
-				if (hashtable3.ContainsKey(TradingPlatform.BusinessLayer.Utils.TableConditionType.LessThan) && DateTime.TryParse(hashtable3[TradingPlatform.BusinessLayer.Utils.TableConditionType.LessThan] as string, out var endValue))
+				if (hashtable3.ContainsKey(TradingPlatform.BusinessLayer.TableConditionType.LessThan) && DateTime.TryParse(hashtable3[TradingPlatform.BusinessLayer.TableConditionType.LessThan] as string, out var endValue))
 				{
 					endDate = TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone(endValue);
 				}

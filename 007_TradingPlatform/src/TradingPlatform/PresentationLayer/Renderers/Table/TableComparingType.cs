@@ -24,6 +24,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Дата и время.
         /// </summary>
-        DateTime
+        DateTime,
+        // The numeric kinds as TableColumn names them (each sorts as a number).
+        Numeric = Double,
+        NumericNegative = Int,
+        MultiNumeric = Long
     }
 }

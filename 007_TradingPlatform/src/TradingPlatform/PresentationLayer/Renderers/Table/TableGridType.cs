@@ -20,6 +20,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Линии отсутствуют.
         /// </summary>
-        None
+        None,
+        // The names the table settings use.
+        HorizontalOnly = Horizontal,
+        VerticalOnly = Vertical,
+        Both = All
     }
 }

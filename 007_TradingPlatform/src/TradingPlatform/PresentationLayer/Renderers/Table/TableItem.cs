@@ -182,7 +182,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
 		public virtual string FormatTotal(string id, double result, int column)
 		{
-			return g.PluralDollar;
+			return g.qf.PluralDollar();
 		}
 
 		public static string FormatTotalStatic(double result, int column)
@@ -241,13 +241,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 			TableItem.integerFormat.CurrencyDecimalSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator;
 			TableItem.integerFormat.NumberDecimalSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator;
 			TableItem.integerFormat.PercentDecimalSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.PercentDecimalSeparator;
-			TableItem.integerFormat.NumberGroupSeparator = g.NumberGroupSeparator;
+			TableItem.integerFormat.NumberGroupSeparator = g.qf.NumberGroupSeparator();
 			TableItem.integerFormat.NumberDecimalDigits = 0;
 			TableItem.decimalFormat = new System.Globalization.NumberFormatInfo();
 			TableItem.decimalFormat.CurrencyDecimalSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator;
 			TableItem.decimalFormat.NumberDecimalSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator;
 			TableItem.decimalFormat.PercentDecimalSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.PercentDecimalSeparator;
-			TableItem.decimalFormat.NumberGroupSeparator = g.NumberGroupSeparator;
+			TableItem.decimalFormat.NumberGroupSeparator = g.qf.NumberGroupSeparator();
 			TableItem.decimalFormat.NumberDecimalDigits = 2;
 		}
 

@@ -10,6 +10,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// </summary>
         Normal,
         Compact,
-        Double
+        Double,
+        // The names the table settings use.
+        Narrow = Compact,
+        Wide = Double
     }
 }

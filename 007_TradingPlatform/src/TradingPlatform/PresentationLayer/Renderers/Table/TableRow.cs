@@ -323,10 +323,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             if (table.columns[columnIndex].IsCustom)
             {
                 return ((TableColumnCustom)table.columns[columnIndex])
-                    .GetCellValue(this, added: true, table.ShowUnit, offset);
+                    .GetCellValue(this, true, table.ShowUnit, offset);
             }
 
-            return item.GetCellValue(columnIndex, added: true, unitVisible: table.ShowUnit);
+            return item.GetCellValue(columnIndex, true, table.ShowUnit);
         }
 
         public void FillRowByItem(TableItem item, int[] columnsToUpdate, bool checkAlerts)

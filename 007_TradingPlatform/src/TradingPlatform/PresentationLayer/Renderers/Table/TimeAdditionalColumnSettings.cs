@@ -65,7 +65,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                 settings.Add(
                     new SettingItemSelectorLocalized(customTimeFormatData.pke(), values.GetItemByValue(CurrentTimeFormat) ?? values.First(), values)
                     {
-                        Text = loc._(customTimeFormatData.hHg(), format: customTimeFormatData.nVY()),
+                        Text = loc._(customTimeFormatData.hHg(), arg: customTimeFormatData.nVY()),
                         SeparatorGroup = group,
                     });
 

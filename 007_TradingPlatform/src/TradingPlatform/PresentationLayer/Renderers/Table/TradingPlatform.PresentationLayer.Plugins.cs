@@ -11,7 +11,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 {
     private System.Windows.Input.ICommand deleteCommand;
     private TradingPlatform.PresentationLayer.Plugins.IPlugin ownerPlugin;
-    private readonly ScrollAnimationRenderer scrollAnimationRenderer = new ScrollAnimationRenderer();
+    private readonly ScrollAnimationRenderer scrollAnimationRenderer;
     protected TradingPlatform.PresentationLayer.Plugins.NativeContextMenu HeaderContextMenu;
     public bool NeedUpdateInfo;
     private System.Drawing.Font underlinedFont;
@@ -93,7 +93,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
     private System.Drawing.Color tableRegionGroupHeaderBgCursorOverColor = System.Drawing.Color.FromArgb(188, 198, 204);
     private System.Drawing.SolidBrush tableRegionGroupHeaderBgCursorOverBrush = new System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(188, 198, 204));
     private System.Drawing.Point tableMouseDown = System.Drawing.Point.Empty;
-    private double scrollPosition;
+    private int scrollPosition;
     private System.Drawing.Rectangle scrollRectangle;
     public bool isVerticalScrollVisible;
     private bool hasToShowVerticalScroll;
@@ -167,7 +167,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
     /// One processor is shared by every Table instance because the field is static. Resort and
     /// disposal work from all tables go through the same queue.
     /// </summary>
-    private static ActionBufferedProcessor actionProcessor = new(64, 5);
+    private static ActionBufferedProcessor actionProcessor;
     private bool highlightFlag;
     private System.Drawing.Color highlightColor;
     private int markerIndex;
@@ -202,7 +202,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
     public void CheckCurrentScrollBar(Table qt)
     {
         var num = systemScrollbarWidth;
-        if (낿(ref num))
+        if (CorrectScrollPosition(ref num))
         {
             systemScrollbarWidth = num;
             bg.IsDirty = true;
@@ -220,14 +220,14 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 
     public System.Drawing.Font Font
     {
-        get => 낒낓낟;
+        get => font;
         // A null font is ignored, so the current font and its underlined copy stay as they were.
         // Because of this early return, the null branch on the underline line never runs.
         set
         {
             if (value == null)
                 return;
-            낒낓낟 = value;
+            font = value;
             // The underlined copy is rebuilt on every font change so it always matches the current
             // family and size.
             UnderlinedFont = value != null ? new System.Drawing.Font(value, System.Drawing.FontStyle.Underline) : null;
@@ -271,16 +271,16 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
                     num = 3;
                 else if (LineSpacing == TableLineSpacing.Double)
                     num = 7;
-                낒낓낮 = (int)Math.Ceiling(Font.GetHeight()) + num;
+                rowHeight = (int)Math.Ceiling(Font.GetHeight()) + num;
             }
         }
         catch
         {
-            낒낓낮 = 19;
+            rowHeight = 19;
         }
 
         // Runs whether or not the height changed, including after the fallback.
-        낗();
+        CalcElementsPositions();
     }
 
     public TableColumn LeftFreezedColumn
@@ -308,11 +308,11 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
                 bg.AfterPaintCall = OnAfterPaint;
                 bg.IsDirty = true;
                 NeedUpdateInfo = true;
-                냕();
+                UpdateVisibleRows();
                 // Re-sorting is queued only when a sort column is set (-1 means unsorted) and
                 // there are rows, so an empty or unsorted table adds no background work on resume.
                 if (SortIndex != -1)
-                    if (낒낓냺.Count > 0)
+                    if (rows.Count > 0)
                         actionProcessor.Push(Resort);
                 // Items to dispose are copied out under the lock and the list is cleared in the
                 // same critical section. That way an item added by another thread either lands in
@@ -349,13 +349,13 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
         // Collapsing is allowed only when AllowCollapseGroupRows is set, while ExpandAll has no
         // such guard. Expanding therefore always works, even when collapsing is turned off.
         if (AllowCollapseGroupRows)
-            foreach (var keyValuePair in 낒낻냘)
+            foreach (var keyValuePair in groupRows)
                 keyValuePair.Value.Collapse();
     }
 
     public void ExpandAll()
     {
-        foreach (var keyValuePair in 낒낻냘)
+        foreach (var keyValuePair in groupRows)
             keyValuePair.Value.Expand();
     }
 
@@ -401,7 +401,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 
     public System.Collections.Generic.List<TableRow> RowsArray
     {
-        get => 낒낓냺;
+        get => rows;
     }
 
     public event Table.FormatGroupValueHandler FormatGroup;
@@ -495,12 +495,13 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
         set => showTotal = value;
     }
 
-    private void CreateSearchAlert()
+    private AlertBase CreateSearchAlert()
     {
         searchAlert = new SearchAlert(this) { Enabled = false, Name = "SearchAlert", UniqueId = "SearchAlert" };
         // Registered with the alerts list but created disabled, so it takes no effect until
         // enabled.
         alerts.alerts.Add(searchAlert);
+        return searchAlert;
     }
 
     public TableColumnDefinition[] ColumnDefinitions
@@ -517,15 +518,15 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 
     public int RealRowsCount
     {
-        get => 낒낓냨.Count;
+        get => rowsLocker.Count;
     }
 
     public int DefaultRowHeight
     {
-        get => 낒낓낮;
+        get => rowHeight;
         // With AutoRowHeight on, the assigned value is ignored and the font-derived height stays.
         // Only with it off does the setter take effect.
-        set => 낒낓낮 = AutoRowHeight ? 낒낓낮 : value;
+        set => rowHeight = AutoRowHeight ? rowHeight : value;
     }
 
     public int SortIndex

@@ -5,7 +5,7 @@ using System.Runtime.CompilerServices;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Table
 {
-    internal static class Utils
+    internal static partial class Utils
     {
         private static readonly System.Globalization.NumberFormatInfo CustomNumberFormat;
         private static readonly bool UseDot;

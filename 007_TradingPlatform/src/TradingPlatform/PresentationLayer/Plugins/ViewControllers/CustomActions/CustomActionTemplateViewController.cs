@@ -4,6 +4,10 @@ using TradingPlatform.BusinessLayer.DataBinding.Extensions;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomActions.Actions;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions.Trading;
 using Dallanix.Plugins.Obveno.CustomActions;
+#if AREA_TABLE
+using TradingPlatform.PresentationLayer.Plugins.CustomActions.Table;
+using TradingPlatform.PresentationLayer.Plugins.ViewControllers.TableFilterControllers;
+#endif
 
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomActions;
 

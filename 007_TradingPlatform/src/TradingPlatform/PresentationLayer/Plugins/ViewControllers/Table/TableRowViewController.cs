@@ -25,7 +25,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Table
             // Uses the header-cell template when the row's template type is TableHeader, otherwise
             // a plain cell. Each cell is placed under this row's element.
             var tableCell = new TableCellViewController(BindedObject,
-                ititializationType == HtmlRenderer.Html.TemplateType.TableHeader
+                TemplateName == HtmlRenderer.Html.TemplateType.TableHeader
                     ? HtmlRenderer.Html.TemplateType.TableHeaderCell
                     : HtmlRenderer.Html.TemplateType.TableCell, ElementId, new Models.TableCellContext
                     {
