@@ -5,6 +5,7 @@ using System.Drawing;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions.Table;
 using TradingPlatform.PresentationLayer.Renderers.ScrollBar;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Table;
@@ -314,16 +315,25 @@ public partial class Table
         lastVisibleRows.Clear();
     }
 
-    /// <summary>Runs the filter and search alerts over every row again, then lays out the rows.</summary>
+    /// <summary>
+    /// Runs the filter over every row again from the start: the alerts that hide rows forget their last results and
+    /// every row is shown, then each row is checked (a filter turned off or cleared shows its rows again). Then the
+    /// rows are laid out.
+    /// </summary>
     public void ApplyAlertFilter()
     {
         lock (rowsLocker)
         {
+            foreach (AlertBase alert in alerts.alerts)
+                if (alert.actions.Any(a => a is HidingRowCustomAction))
+                    alert.ClearCache();
             foreach (TableRow row in rows)
             {
                 if (row is TableGroupRow || row.item == null || row.SkipAlertFilter)
                     continue;
                 row.VisibleBySearching = true;
+                row.item.Visible = true;
+                row.item.FilterVisibility = true;
                 row.FillRowByItem(row.item);
             }
         }
