@@ -103,9 +103,10 @@ public partial class Table
     #endregion
 
     #region Mouse state
-    private Point lastPointMove;
     private Point mouseDownLocation;
     private Point lastMousePosition;
+    /// <summary>The pointer position the painting partials read (the mouse handlers keep it as lastMousePosition).</summary>
+    private Point lastPointMove => lastMousePosition;
     private double dragOffset;
     private TableMovingType _activeMovement => movingType;
     private bool columnMovingStarted;
@@ -115,7 +116,7 @@ public partial class Table
     private bool isSortingRectHovered;
     private bool isSortingRectPressed;
     private bool isLeftMouseButtonPressed => movingType != TableMovingType.None || isSortingRectPressed;
-    private bool IsFocused => !lastPointMove.IsEmpty;
+    private bool IsFocused => !lastMousePosition.IsEmpty;
     private NativeCursors defaultCursor = NativeCursors.Default;
     private string currentToolTip;
     private TableCell toolTipCell;
