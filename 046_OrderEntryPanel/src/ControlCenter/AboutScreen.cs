@@ -1,9 +1,12 @@
+extern alias Host;
 using System;
 using System.Diagnostics;
 using System.Drawing;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer;
+using Host::TradingPlatform.PresentationLayer;
+using Application = Host::TradingPlatform.PresentationLayer.Application;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 

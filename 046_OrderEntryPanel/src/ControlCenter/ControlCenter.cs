@@ -1,8 +1,11 @@
+extern alias Host;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.DataBinding.Mvvm;
 using ControlCenter.TickerTape;
 using ControlCenter.ViewControllers;
 using TradingPlatform.PresentationLayer;
+using Host::TradingPlatform.PresentationLayer;
+using Application = Host::TradingPlatform.PresentationLayer.Application;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using System;

@@ -1,3 +1,4 @@
+extern alias Host;
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -63,9 +64,9 @@ namespace DealTicketDetailInfoPlugin
                 StringBuilder sb = new StringBuilder();
                 for (int i = 0; i < items.Count; i++)
                 {
-                    this.Window.Browser.InsertTemplate(htmlTemplateName: "deal_ticket_item",
+                    this.Window.Browser.InsertTemplate(templateName: "deal_ticket_item",
                                      elementId: $"dealTicket{i}",
-                                     parentId: null,
+                                     parentNodeId: null,
                                      position: HtmlInsertPosition.BeforeEnd);
 
                     this.Window.Browser.UpdateHtml($"dealTicket{i}:label", HtmlAction.SetContent, items[i].Key);
@@ -122,7 +123,7 @@ namespace DealTicketDetailInfoPlugin
             try
             {
                 string info = this.description;
-                TradingPlatform.PresentationLayer.Application.Instance.Dispatcher.InvokeAsync(() =>
+                Host::TradingPlatform.PresentationLayer.Application.Instance.Dispatcher.InvokeAsync(() =>
                 {
                     this.Window.ClipboardManager.SetTextToClipboard(info);
                     return true;

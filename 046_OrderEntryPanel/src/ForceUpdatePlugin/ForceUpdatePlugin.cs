@@ -1,11 +1,13 @@
+extern alias Host;
 using System;
 using System.Drawing;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer;
+using Host::TradingPlatform.PresentationLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
-using Application = TradingPlatform.PresentationLayer.Application;
+using Application = Host::TradingPlatform.PresentationLayer.Application;
 
 namespace ForceUpdatePlugin
 {

@@ -1,3 +1,4 @@
+extern alias Host;
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -664,7 +665,7 @@ namespace SettingsScreenPlugin
                 {
                     // Sections are only ever expanded here. A separator missing from the saved set
                     // keeps its current state.
-                    if (TradingPlatform.PresentationLayer.Application.Instance.SettingsManager.ExpandedSeparators.Contains(GenerateSeparatorPath(item)))
+                    if (Host::TradingPlatform.PresentationLayer.Application.Instance.SettingsManager.ExpandedSeparators.Contains(GenerateSeparatorPath(item)))
                     {
                         item.SeparatorGroup.ExpandedState = true;
                     }
@@ -690,7 +691,7 @@ namespace SettingsScreenPlugin
 
                 if (item.SeparatorGroup != null)
                 {
-                    var expandedSeparators = TradingPlatform.PresentationLayer.Application.Instance.SettingsManager.ExpandedSeparators;
+                    var expandedSeparators = Host::TradingPlatform.PresentationLayer.Application.Instance.SettingsManager.ExpandedSeparators;
                     var path = GenerateSeparatorPath(item);
                     if (expandedSeparators.Contains(path))
                     {
@@ -797,7 +798,7 @@ namespace SettingsScreenPlugin
                 Callback = processResult
             };
 
-            TradingPlatform.PresentationLayer.Application.Instance.Notifications.ShowMessageBox(messageBoxParameters);
+            Host::TradingPlatform.PresentationLayer.Application.Instance.Notifications.ShowMessageBox(messageBoxParameters);
         }
 
         private void UpdateScreenFooterVisibility()

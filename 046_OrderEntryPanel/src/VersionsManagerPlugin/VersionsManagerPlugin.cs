@@ -1,3 +1,4 @@
+extern alias Host;
 using System;
 using System.Drawing;
 using System.Linq;
@@ -56,7 +57,7 @@ namespace VersionsManagerPlugin
         {
             base.Populate(args);
 
-            var versions = TradingPlatform.PresentationLayer.Application.Instance.UpdatesManager.AvailableVersionsForSpecificUpdate;
+            var versions = Host::TradingPlatform.PresentationLayer.Application.Instance.UpdatesManager.AvailableVersionsForSpecificUpdate;
 
             this.versionDropDownViewController.Populate();
             // Each item stores the Version object itself, which the apply handler casts back.
@@ -98,7 +99,7 @@ namespace VersionsManagerPlugin
 
             // The update runs on a thread-pool task so the window can close at once without
             // waiting for it.
-            Task.Factory.StartNew(() => TradingPlatform.PresentationLayer.Application.Instance.UpdatesManager.UpdateToSpecificVersion(selectedVersion));
+            Task.Factory.StartNew(() => Host::TradingPlatform.PresentationLayer.Application.Instance.UpdatesManager.UpdateToSpecificVersion(selectedVersion));
             this.Window.Close(PluginClosingContext.UserInitiated);
         }
         #endregion

@@ -19,7 +19,21 @@ namespace TradingPlatform.PresentationLayer
         NewVersionIsAvailable,
         Downloading,
         Extracting,
-        ReadyForUpdate
+        ReadyForUpdate,
+        // 046's host panels (force update, control center, about screen, status bar) name the same states otherwise;
+        // UpdateFailed and Unknown this updater never sets (a failed download goes back to NewVersionIsAvailable).
+        UpToDate = VersionIsUpToDate,
+        WaitForConnection = CheckingForUpdates,
+        UpdateAvailable = NewVersionIsAvailable,
+        AvailableForDownload = NewVersionIsAvailable,
+        Actual = NewVersionIsAvailable,
+        UpdateDetected = Downloading,
+        WaitForDownload = Downloading,
+        ExtractionStarted = Extracting,
+        ExtractionCompleted = ReadyForUpdate,
+        Ready = ReadyForUpdate,
+        UpdateFailed,
+        Unknown
     }
 
     /// <summary>

@@ -1,3 +1,4 @@
+extern alias Host;
 namespace ControlCenter.ViewControllers
 {
     using System;
@@ -125,7 +126,7 @@ namespace ControlCenter.ViewControllers
                     .Add("POSITION", new Point(bounds.X + (bounds.Width / 2), bounds.Bottom + 3))
                     .Add("UPDATE_ACTION", this.OnFavoriteChanged)
             };
-            TradingPlatform.PresentationLayer.Application.Instance.SendCommand(connectionScreenPluginOpenCommand);
+            Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(connectionScreenPluginOpenCommand);
         }
 
         private void OpenConnectionScreen()
@@ -136,7 +137,7 @@ namespace ControlCenter.ViewControllers
                 Name = "ConnectionScreenPlugin",
                 Parameters = parameters
             };
-            TradingPlatform.PresentationLayer.Application.Instance.SendCommand(connectionScreenPluginOpenCommand);
+            Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(connectionScreenPluginOpenCommand);
         }
     }
 }

@@ -1,8 +1,10 @@
+extern alias Host;
 using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Modules;
 using TradingPlatform.PresentationLayer;
+using Host::TradingPlatform.PresentationLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 
@@ -54,21 +56,21 @@ namespace ControlCenter.ViewControllers
 				// Clicks are ignored unless the last refresh marked the indicator active, so a
 				// click on an inactive icon opens nothing.
 				if (this.statusBarUpdateActive)
-					TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "AboutScreen", Marker = "one_is_enough" });
+					Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "AboutScreen", Marker = "one_is_enough" });
 			}, true, JavaScriptEventProperties.Value);
 
 			// Positions handler
 			BindedObject.AddEventHandler(ID_STATUSBAR_POSITIONS, JavaScriptEvents.Click, (string sender, object args) =>
 			{
 				if (this.statusBarPositionsActive)
-					TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "PositionsPanel", Marker = "statusbar" });
+					Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "PositionsPanel", Marker = "statusbar" });
 			}, true, JavaScriptEventProperties.Value);
 
 			// Orders handler
 			BindedObject.AddEventHandler(ID_STATUSBAR_ORDERS, JavaScriptEvents.Click, (string sender, object args) =>
 			{
 				if (this.statusBarOrdersActive)
-					TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "OrdersPanel", Marker = "statusbar" });
+					Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "OrdersPanel", Marker = "statusbar" });
 			}, true, JavaScriptEventProperties.Value);
 
 			//AlgoLogics handler
@@ -82,7 +84,7 @@ namespace ControlCenter.ViewControllers
 
 					if (algoLogicWindow != null)
 					{
-						TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandActivatePlugin { Plugin = algoLogicWindow });
+						Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandActivatePlugin { Plugin = algoLogicWindow });
 						return;
 					}
 
@@ -91,12 +93,12 @@ namespace ControlCenter.ViewControllers
 					{
 						// Started order-placing strategies take priority over running or paused
 						// strategies when choosing which panel to open.
-						TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "OrderPlacingStrategiesPanel" });
+						Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "OrderPlacingStrategiesPanel" });
 						return;
 					}
 
 					if (TradingPlatform.BusinessLayer.Core.Instance.Strategies.Created.Any(s => s.State == StrategyState.Running || s.State == StrategyState.Paused))
-						TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "StrategyManagerPanel" });
+						Host::TradingPlatform.PresentationLayer.Application.Instance.SendCommand(new ApplicationCommandOpenPlugin { Name = "StrategyManagerPanel" });
 				}
 			}, true, JavaScriptEventProperties.Value);
 		}
@@ -121,7 +123,7 @@ namespace ControlCenter.ViewControllers
 			try
 			{
 				// Update button
-				if (this.statusBarUpdateActive = TradingPlatform.PresentationLayer.Application.Instance.UpdatesManager.State == VersionManagerState.Actual)
+				if (this.statusBarUpdateActive = Host::TradingPlatform.PresentationLayer.Application.Instance.UpdatesManager.State == VersionManagerState.Actual)
 					this.BindedObject.UpdateHtml(ID_STATUSBAR_UPDATE, HtmlAction.SetAttribute, "active");
 				else
 					this.BindedObject.UpdateHtml(ID_STATUSBAR_UPDATE, HtmlAction.RemoveAttribute, "active");
@@ -168,7 +170,7 @@ namespace ControlCenter.ViewControllers
 		{
 			// Non-Plugin entries become null through the as-cast and are dropped before
 			// ContainsActiveAlgoLogic is called.
-			return TradingPlatform.PresentationLayer.Application.Instance.Workspaces.SelectMany(w => w.Plugins).Select(ip => ip as Plugin).Where(p => p != null && p.ContainsActiveAlgoLogic());
+			return Host::TradingPlatform.PresentationLayer.Application.Instance.Workspaces.SelectMany(w => w.Plugins).Select(ip => ip as Plugin).Where(p => p != null && p.ContainsActiveAlgoLogic());
 		}
 
 		#endregion
