@@ -34,4 +34,6 @@ public enum ConnectionState
     Prod = Disconnected,
     /// <summary>A connection that was lost and not restored (046's connections selector asks before disconnecting it).</summary>
     Broken = 11,
+    /// <summary>Some of the connections are connected, not all (046's control center's connections button).</summary>
+    PartiallyConnected = 13,
 }

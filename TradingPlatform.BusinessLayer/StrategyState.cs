@@ -9,4 +9,6 @@ public enum StrategyState
     PendingStop,
     Stopped,
     Removing,
+    /// <summary>A strategy held without being stopped (046's control center counts it as running algo logic).</summary>
+    Paused,
 }

@@ -15,4 +15,5 @@ public enum VisibilityMode
     Invisible = Hidden,
     VisibleInOnlyEditMode = ALL + 1,
     Advanced,
+    HiddenSetting = HiddenInGUI, // 046's ticker tape keeps its symbols in settings, not shown
 }

@@ -401,7 +401,7 @@ namespace ControlCenter
             });
         }
 
-        private static void PoweredByViewController_Click(object sender, EventArgs e)
+        private void PoweredByViewController_Click(object sender, EventArgs e)
         {
             Process.Start(new ProcessStartInfo
             {

@@ -756,7 +756,7 @@ namespace ControlCenter
         private void OnTimeZoneChanged()
         {
             Application.Instance.OnUpdateSettings();
-            this.Window.Browser.UpdateHtml(ID_SELECTED_TIME_ZONE, HtmlAction.InnerHtml, TradingPlatform.BusinessLayer.TimeZone.ShortName(Core.Instance.TimeUtils.SelectedTimeZone));
+            this.Window.Browser.UpdateHtml(ID_SELECTED_TIME_ZONE, HtmlAction.InnerHtml, Core.Instance.TimeUtils.SelectedTimeZone.ShortName);
         }
 
         private void CallGeneralSettings()

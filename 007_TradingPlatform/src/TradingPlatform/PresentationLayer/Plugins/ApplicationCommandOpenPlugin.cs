@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     /// <summary>
     /// Defines the command to open the plugin.
     /// </summary>
-    public class ApplicationCommandOpenPlugin : ApplicationCommand
+    public partial class ApplicationCommandOpenPlugin : ApplicationCommand
     {
         private string _name;
         private string _marker;

@@ -3,7 +3,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     /// <summary>
     /// This class is provide structure for work with native events.
     /// </summary>
-    public static class JavaScriptEvents
+    public static partial class JavaScriptEvents
     {
         /// <summary>
         /// DOM event names for HTML controls. Each is the lowercase "on"-prefixed event attribute,
