@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A titled, ordered group settings are shown in (a block or a tab).</summary>
-public interface ISettingsGroup
+public partial interface ISettingsGroup
 {
     string Text { get; }
     int SortIndex { get; }

@@ -16,6 +16,7 @@ public partial class SettingItemGroup : SettingItem
         {
             var old = this.value;
             this.value = value as List<SettingItem> ?? (value as IEnumerable<SettingItem>)?.ToList() ?? new List<SettingItem>();
+            this.OwnItems();
             this.OnValueChanged(old, this.value);
         }
     }
@@ -27,5 +28,6 @@ public partial class SettingItemGroup : SettingItem
         : base(name, sortIndex)
     {
         this.value = items?.ToList() ?? new List<SettingItem>();
+        this.OwnItems();
     }
 }

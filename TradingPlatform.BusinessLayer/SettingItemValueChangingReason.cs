@@ -7,4 +7,6 @@ public enum SettingItemValueChangingReason
     UserInput,
     Gui = UserInput,
     User = UserInput,
+    /// <summary>The settings screen hands the edited value to its owner.</summary>
+    CommitValue,
 }

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// A tab of a settings screen that settings are shown on (inside a parent tab, where it has one), with up to two action
 /// buttons (e.g. add, duplicate) and how it opens.
 /// </summary>
-public class SettingItemVisualGroup : ISettingsGroup
+public partial class SettingItemVisualGroup : ISettingsGroup
 {
     public string Text { get; set; }
     public int SortIndex { get; set; }
@@ -19,6 +19,7 @@ public class SettingItemVisualGroup : ISettingsGroup
         this.Text = text;
         this.SortIndex = sortIndex;
         this.Parent = parent;
+        parent?.AddChildGroup(this);
     }
 
     public override bool Equals(object obj) => obj is SettingItemVisualGroup other && other.Text == this.Text && Equals(other.Parent, this.Parent);
@@ -32,6 +33,9 @@ public enum SettingsGroupCollapseBehaviour
     Default,
     AlwaysExpanded,
     AlwaysCollapsed,
+    // 046's settings screen: a tab the icon click does not open/close; a tab shown closed in the two-column view
+    NotAutoCollapse,
+    TwoColumnCollapsed,
 }
 
 /// <summary>How a tab's action applies the user's edits: to the tab only, or copied to its items too.</summary>
@@ -40,6 +44,9 @@ public enum ManualChangesApplyingType
     None,
     MirrorToItems,
     MirrorToParents,
+    // 046's settings screen: apply or drop the pending edits before the action runs (otherwise it asks)
+    ApplyChanges,
+    CancelChanges,
 }
 
 /// <summary>The icon of a settings tab's action button.</summary>
@@ -50,12 +57,17 @@ public enum IconType
     Copy,
     Document,
     Remove,
+    // 046's settings screen's names
+    Plus = Add,
+    Trash = Remove,
+    Dublicate = Copy,
 }
 
 /// <summary>An action button of a settings tab: what it runs (given the action info itself), its tooltip, icon and tag.</summary>
 public class GroupActionInfo
 {
-    public Action<object> Action { get; }
+    /// <summary>Runs the action; its answer (e.g. the name of what it made) is what the screen opens next.</summary>
+    public Func<object, string> Action { get; }
     public string Tooltip { get; set; }
     public string Icon { get; set; }
     public IconType IconType { get; set; }
@@ -71,13 +83,13 @@ public class GroupActionInfo
 
     public GroupActionInfo(Action<object> action)
     {
-        this.Action = action;
+        this.Action = action == null ? null : arg => { action(arg); return null; };
     }
 
     /// <summary>An action that answers with a text (e.g. the id of what it made).</summary>
     public GroupActionInfo(Func<object, string> action)
     {
-        this.Action = arg => action(arg);
+        this.Action = action;
     }
 
     public void Execute() => this.Action?.Invoke(this);

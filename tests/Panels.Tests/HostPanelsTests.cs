@@ -76,4 +76,44 @@ public class HostPanelsTests
         Assert.Contains(updates, u => u.Id.StartsWith("apply") && u.Action == HtmlAction.SetDisabled && u.Value == "True");
         Assert.Contains(updates, u => u.Id.StartsWith("version") && u.Action == HtmlAction.SetDisabled && u.Value == "True");
     }
+
+    private class Customizable : ICustomizable
+    {
+        public List<IList<SettingItem>> Received = new();
+        public IList<SettingItem> Items;
+        public IList<SettingItem> Settings { get => this.Items; set => this.Received.Add(value); }
+    }
+
+    [Fact]
+    public void Settings_screen_shows_the_groups_and_hands_an_edited_setting_back_in_its_group()
+    {
+        var trading = new SettingItemVisualGroup("Trading", 1);
+        var confirm = new SettingItemBoolean("confirm", true) { Text = "Confirm orders", VisualGroup = trading };
+        var target = new Customizable
+        {
+            Items = new List<SettingItem>
+            {
+                new SettingItemGroup("orders", new List<SettingItem> { confirm }),
+                new SettingItemInteger("rows", 5) { Text = "Rows", VisualGroup = new SettingItemVisualGroup("View", 2) },
+            }
+        };
+        var panel = PanelTests.Open<SettingsScreenPlugin.SettingsScreenPlugin>("SettingsScreenPlugin",
+            new PluginParameters().Add(PluginParameters.ICUSTOMIZABLE, target));
+        var browser = (Headless)(object)panel.Window.Browser;
+
+        // the sidebar lists both tabs; the first is open with its check box
+        Assert.Contains(browser.Updates, u => u.Id.EndsWith("-label") && u.Action == HtmlAction.SetValue && u.Value == "Trading");
+        Assert.Contains(browser.Updates, u => u.Id.EndsWith("-label") && u.Action == HtmlAction.SetValue && u.Value == "View");
+
+        // a click on the box and Apply hand the setting back inside (a copy of) its group. The box's binding to the
+        // setting's value goes by hidden property names (markers), so the box starts unticked and the value isn't copied.
+        var checkBox = browser.Handlers.Keys.Single(k => k.Id.StartsWith("{Template.SettingItemCheckBoxViewController}") && k.Event == "change");
+        Headless.Raise(panel.Window.Browser, checkBox.Id, "change", true);
+        Assert.Empty(target.Received); // pending until applied
+        Headless.Raise(panel.Window.Browser, "apply_changes_buttontext");
+
+        var group = Assert.IsAssignableFrom<SettingItemGroup>(Assert.Single(Assert.Single(target.Received)));
+        Assert.Equal("orders", group.Name);
+        Assert.Same(confirm, Assert.Single((IList<SettingItem>)group.Value));
+    }
 }

@@ -1588,6 +1588,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     innerHTML,
     removeClass,
     show,
+    Value = SetValue, // 046's settings screen's name for a group label's text
   }
 
   /// <summary>

@@ -102,7 +102,7 @@ namespace SettingsScreenPlugin
             IHtmlBindable bindedObject,
             string parentId,
             ISettingsGroup settingsGroup,
-            GroupViewController parentGroupController) 
+            GroupViewController parentGroupController = null) 
             : base(bindedObject, TEMPLATE_GROUP, parentId)
         {
             this.SettingsGroup = settingsGroup;

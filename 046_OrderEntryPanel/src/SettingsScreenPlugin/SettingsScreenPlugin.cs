@@ -203,7 +203,7 @@ namespace SettingsScreenPlugin
                     // existing group keep their null group.
                     foreach (SettingItem item in itemsWithoutGroup)
                     {
-                        item.VisualGroup = defaultGroup;
+                        item.VisualGroup = (SettingItemVisualGroup)defaultGroup;
                     }
                     settingGroupsList.Add(defaultGroup);
                 }
