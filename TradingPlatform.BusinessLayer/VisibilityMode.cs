@@ -18,4 +18,5 @@ public enum VisibilityMode
     Show = Visible, // the table column settings' names
     Hide = Hidden,
     Enabled = Visible,
+    HiddenSetting = HiddenInGUI, // 046's ticker tape keeps its symbols in settings, not shown
 }

@@ -1,8 +1,11 @@
+extern alias Host;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.DataBinding.Mvvm;
 using ControlCenter.TickerTape;
 using ControlCenter.ViewControllers;
 using TradingPlatform.PresentationLayer;
+using Host::TradingPlatform.PresentationLayer;
+using Application = Host::TradingPlatform.PresentationLayer.Application;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using System;
@@ -753,7 +756,7 @@ namespace ControlCenter
         private void OnTimeZoneChanged()
         {
             Application.Instance.OnUpdateSettings();
-            this.Window.Browser.UpdateHtml(ID_SELECTED_TIME_ZONE, HtmlAction.InnerHtml, TradingPlatform.BusinessLayer.TimeZone.ShortName(Core.Instance.TimeUtils.SelectedTimeZone));
+            this.Window.Browser.UpdateHtml(ID_SELECTED_TIME_ZONE, HtmlAction.InnerHtml, Core.Instance.TimeUtils.SelectedTimeZone.ShortName);
         }
 
         private void CallGeneralSettings()
