@@ -7,4 +7,8 @@ public enum TimeZoneType
     Utc,
     /// <summary>A fixed zone given by its TimeZoneInfo (the zone's own offset rules).</summary>
     Ofset,
+    /// <summary>An exchange's (venue's) own zone, given by its TimeZoneInfo.</summary>
+    Venue,
+    /// <summary>A zone the user picked from the system zones, given by its TimeZoneInfo.</summary>
+    Custom,
 }

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>A browser window of the platform (the host's web-browser panel) as <see cref="IBrowserFactory"/> gives it.</summary>
-public interface IBrowser
+public partial interface IBrowser
 {
 }

@@ -1,4 +1,5 @@
 using ExchangeTimesPanel.Models;
+using Exchange = ExchangeTimesPanel.Models.Exchange;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;

@@ -347,7 +347,7 @@ namespace ExportScreenPlugin
             var timeZones = new List<ComboItem>() { new ComboItem("General client", Core.Instance.TimeUtils.SelectedTimeZone.TimeZoneInfo.ToSerializedString()) };
             // Each label is the zone's short name followed by its cities, and each value is the
             // serialized TimeZoneInfo that the ValueChanged handler turns back into a zone.
-            timeZones.AddRange(TimeZoneInfo.GetSystemTimeZones().Select(t => new TradingPlatform.BusinessLayer.TimeZone(TimeZoneType.Custom, t)).Select(t => new ComboItem(TradingPlatform.BusinessLayer.TimeZone.ShortName(t) + TradingPlatform.BusinessLayer.TimeZone.Cities(t), t.TimeZoneInfo.ToSerializedString())).ToList());
+            timeZones.AddRange(TimeZoneInfo.GetSystemTimeZones().Select(t => new TradingPlatform.BusinessLayer.TimeZone(TimeZoneType.Custom, t)).Select(t => new ComboItem(t.ShortName + TradingPlatform.BusinessLayer.TimeZone.Cities(t), t.TimeZoneInfo.ToSerializedString())).ToList());
 
             return timeZones;
         }

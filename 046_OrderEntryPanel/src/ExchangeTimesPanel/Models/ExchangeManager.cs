@@ -128,7 +128,7 @@ namespace ExchangeTimesPanel.Models
                 ExchangeStatus oldStatus = exchange.Status;
                 // Uses times converted earlier, so they may be stale until
                 // RePopulateSelectedExchanges runs again.
-                exchange.Status = this.IsClose(exchange.ConvertedBeginTime, exchange.ConvertedEndTime) ? ExchangeStatus.Close : ExchangeStatus.Open;
+                exchange.Status = this.IsClose(exchange.ConvertedBeginTime, exchange.ConvertedEndTime) ? ExchangeStatus.Closed : ExchangeStatus.Open;
 
                 if (oldStatus != exchange.Status)
                 {
@@ -241,7 +241,7 @@ namespace ExchangeTimesPanel.Models
             ex.ConvertedEndTime = convertedEndTime;
             ex.WorkingTime = workingTime;
 
-            ex.Status = this.IsClose(convertedBeginTime, convertedEndTime) ? ExchangeStatus.Close : ExchangeStatus.Open;
+            ex.Status = this.IsClose(convertedBeginTime, convertedEndTime) ? ExchangeStatus.Closed : ExchangeStatus.Open;
         }
 
         /// <summary>

@@ -82,5 +82,6 @@ namespace TradingPlatform.PresentationLayer.Plugins
         TradingPlatform,
         Utility,
         Utils,
+        Miscellaneous,
     }
 }

@@ -5,7 +5,7 @@ namespace MarketHeatMapPanel.Renderers.Common
 
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Plugins;
-    using TradingPlatform.PresentationLayer.Plugins.Resources;
+    using static TradingPlatform.PresentationLayer.Plugins.Resources;
     using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 
     /// <summary>

@@ -6,7 +6,7 @@ namespace MarketHeatMapPanel.Renderers.TreeMarRenderer
     using MarketHeatMapPanel.Renderers.Common;
 
     using TradingPlatform.PresentationLayer.Plugins;
-    using TradingPlatform.PresentationLayer.Plugins.Resources;
+    using static TradingPlatform.PresentationLayer.Plugins.Resources;
 
     /// <summary>
     /// Tree map renderer item.

@@ -1,0 +1,3 @@
+namespace TradingPlatform.BusinessLayer.Integration;
+
+public delegate void BrowserEventHandler(IBrowser browser, BrowserEventArgs e);
