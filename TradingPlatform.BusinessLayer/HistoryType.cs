@@ -20,4 +20,5 @@ public enum HistoryType
     Bar = 100,
     /// <summary>Bars and ticks of trades both (a symbol whose history is both).</summary>
     Both = 101,
+    DOM_Quotes = BidAsk, // the CSV import's name for quotes history
 }

@@ -10,4 +10,6 @@ public enum SettingItemType
     LocalBoolean, OAuthButton, NullableInt, ClusterColoringLevelsCollection, KeyValue, QuestradeButton,
     TDAmeritradeButton, EtradeButton, CopyButton, IBKRButton, Condition2, IntList, DoubleList, Virtual, HotkeyList,
     FontWrite, File, Label, PairColor, Period, Object,
+    /// <summary>A text alignment (left, centre, right).</summary>
+    Alignment,
 }

@@ -7,4 +7,6 @@ public enum SettingItemValueChangingReason
     UserInput,
     Gui = UserInput,
     User = UserInput,
+    Program = Populating, // set by the program (restored settings), not typed by the user
+    UserChange = UserInput,
 }

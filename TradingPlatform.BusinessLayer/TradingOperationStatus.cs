@@ -6,4 +6,5 @@ public enum TradingOperationStatus
     Success,
     NotAllowed,
     Allowed = Success,
+    OK = Success, // the history exporter's name for an allowed rule check
 }

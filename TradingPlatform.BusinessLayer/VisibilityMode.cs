@@ -15,4 +15,7 @@ public enum VisibilityMode
     Invisible = Hidden,
     VisibleInOnlyEditMode = ALL + 1,
     Advanced,
+    NeverVisible = Hidden, // the clock and CSV-import panels' name for settings kept in saved state only
+    NotVisible = Hidden,
+    AlwaysVisible = Visible,
 }

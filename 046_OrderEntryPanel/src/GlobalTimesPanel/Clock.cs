@@ -10,7 +10,7 @@ namespace GlobalTimesPanel
     using TradingPlatform.PresentationLayer.Plugins;
 
     [Obfuscation(Exclude = true)]
-    sealed class Clock : IVisualPriority, ICloneable
+    sealed partial class Clock : IVisualPriority, ICloneable
     {
         bool IVisualPriority.Visible { get; set; }
 

@@ -149,7 +149,7 @@ namespace GlobalTimesPanel
                 },
                 RowIndex = clock.RowIndex
             };
-            if (clock.TimeFormat == TimeFormat.H24)
+            if (clock.TimeFormat == TimeFormat.Hour24)
             {
                 // Without a culture argument this uses the current culture's time separator.
                 view.TimeValue = clock.DataTime.ToString("HH:mm:ss");

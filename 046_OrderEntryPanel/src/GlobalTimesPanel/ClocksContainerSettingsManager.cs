@@ -121,7 +121,7 @@ namespace GlobalTimesPanel
                                 {
                                     // Relies on the placement list order Above, Below, Inline set
                                     // in the constructor.
-                                    depended.Items = depended.Items.Take(2);
+                                    depended.Items = depended.Items.Take(2).ToList();
 
                                     if ((string)depended.Value == "Inline")
                                     {

@@ -101,11 +101,11 @@ namespace HistoryExporterPlugin.TaskSetupPlugin
             // aggregation
             IEnumerable<HistoryAggregation> supportedAggregations = Core.Instance.HistoryAggregations.All;
             if (args.GetParam("PARAMETER2") is IEnumerable<string> allowedAggregations) {
-                supportedAggregations = supportedAggregations.Where(x => allowedAggregations.Contains(x.Name));
+                supportedAggregations = supportedAggregations.Where(x => allowedAggregations.Contains(x.Title));
             }
             aggregationDropDown.Populate();
             aggregationDropDown.Items = supportedAggregations.Select(x => new ComboItem(x.Title, x.Name)).ToList();
-            // Only history types whose Name is in the "PARAMETER2" list are offered. If no
+            // Only history types whose Title is in the "PARAMETER2" list are offered. If no
             // aggregation matches the parameters, the first allowed item is selected, and an empty
             // list makes First() throw. The incoming request must already carry an Aggregation.
             aggregationDropDown.SelectedItem = aggregationDropDown.Items.FirstOrDefault(it => (string)it.Value == historyParameters.Aggregation.Name) ?? aggregationDropDown.Items.First();

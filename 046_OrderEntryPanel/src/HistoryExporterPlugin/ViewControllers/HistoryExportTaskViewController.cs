@@ -2,6 +2,7 @@ namespace HistoryExporterPlugin.ViewControllers
 {
     using System;
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 

@@ -247,6 +247,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                             throw new System.InvalidOperationException(g.qf.냞냀());
                         result = customFactory(bindedObject, settingItem, parentId);
                         break;
+                    case SettingItemType.Alignment:
+                        result = new Settings.SettingItemAlignmentViewController(bindedObject, settingItem, parentId);
+                        break;
                     default:
                         // An unknown setting type throws rather than returning null.
                         throw new System.InvalidOperationException(g.qf.냞냀());
