@@ -8,4 +8,5 @@ public enum BusinessObjectState
     Deleted,
     Fully,
     Fine = Real,
+    Fabricated = Fake, // the heat map's name for a stand-in symbol made from saved info, not a connection's
 }

@@ -11,6 +11,8 @@ public enum ConnectionDependencyBehavior
     SpecifiedConnections = NonNull,
     /// <summary>Depends on the listed connections, all of which it needs connected.</summary>
     AllConnected,
+    /// <summary>Depends on the listed connections, those of the objects it holds (the heat map's symbols).</summary>
+    Parent = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>Localization of texts written as method calls on the text itself.</summary>
-public static class LocalizationExtensions
+public static partial class LocalizationExtensions
 {
     /// <summary>The text in the current language (loc._).</summary>
     public static string _(this string key) => BusinessLayer.loc._(key);

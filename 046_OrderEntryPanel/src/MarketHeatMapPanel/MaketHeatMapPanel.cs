@@ -533,13 +533,13 @@ namespace MarketHeatMapPanel
                 base.Settings = value;
 
                 if (value.GetItemByName("View Mode") is SettingItemSelectorLocalized viewMode && viewMode.Value != null)
-                    this.View = (MarketHeatMapView)viewMode.Value.Value;
+                    this.View = (MarketHeatMapView)((SelectItem)viewMode.Value).Value;
 
                 if (value.GetItemByName("Compare Mode") is SettingItemSelectorLocalized soorceMode && soorceMode.Value != null)
-                    this.Source = (MarketHeatMapSource)soorceMode.Value.Value;
+                    this.Source = (MarketHeatMapSource)((SelectItem)soorceMode.Value).Value;
 
                 if (value.GetItemByName("Data Mode") is SettingItemSelectorLocalized dataMode && dataMode.Value != null)
-                    this.DataMode = (MarketHeatMapDataType)dataMode.Value.Value;
+                    this.DataMode = (MarketHeatMapDataType)((SelectItem)dataMode.Value).Value;
 
                 // A restored date only sets the date. A reload is triggered only when the user
                 // changed the value in the settings screen.

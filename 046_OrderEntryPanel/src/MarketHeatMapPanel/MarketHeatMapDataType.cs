@@ -6,5 +6,6 @@ namespace MarketHeatMapPanel;
 internal enum MarketHeatMapDataType
 {
     Realtime = 0,
+    Live = Realtime, // the name the cells and their data container read it under
     Historical = 1
 }

@@ -44,8 +44,8 @@ namespace MarketHeatMapPanel
         {
             return new List<ComboItem>
             {
-                new ComboItem( loc._("Real time"), (int)MarketHeatMapCalculatingMode.RealTime),
-                new ComboItem( loc._("History"), (int)MarketHeatMapCalculatingMode.History)
+                new ComboItem( loc._("Real time"), (int)MarketHeatMapDataType.Realtime),
+                new ComboItem( loc._("History"), (int)MarketHeatMapDataType.Historical)
             };
         }       
     }

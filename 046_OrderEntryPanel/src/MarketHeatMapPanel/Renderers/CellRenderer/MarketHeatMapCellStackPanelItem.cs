@@ -102,7 +102,7 @@ namespace MarketHeatMapPanel.Renderers.CellRenderer
             }
             else if (DataContainer.DataType == MarketHeatMapDataType.Historical)
             {
-                if (DataContainer.Source == MarketHeatMapSource.Indicator)
+                if (DataContainer.Source == MarketHeatMapSource.Change)
                 {
                     y += DrawPrice(gr, priceBrush, "V:", symbol.FormatQuantity(DataContainer.Volume, Application.Instance.NeedDisplayQuantityInLots(symbol.SymbolType), UseAbbriviateVolume), area, y);
                 }

@@ -4,6 +4,7 @@ namespace MarketHeatMapPanel.Renderers.Common
     using System.Drawing;
 
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
     using static TradingPlatform.PresentationLayer.Plugins.Resources;
     using TradingPlatform.PresentationLayer.Renderers.Toolbar;
@@ -301,8 +302,8 @@ namespace MarketHeatMapPanel.Renderers.Common
         public override void OnThemeChanged()
         {
             base.OnThemeChanged();
-            this.PrimaryFont = Fonts.UbuntuBold17;
-            this.SecondaryFont = Fonts.UbuntuMedium10;
+            this.PrimaryFont = Resources.Fonts.UbuntuBold17;
+            this.SecondaryFont = Resources.Fonts.UbuntuMedium10;
             this.EnableFontColor = Color.White;
             this.DisableFontColor = Color.FromArgb(76, Color.Gray);
             this.HoverColor = Application.Instance.Themes.SelectedTheme.AccentHoverColor;

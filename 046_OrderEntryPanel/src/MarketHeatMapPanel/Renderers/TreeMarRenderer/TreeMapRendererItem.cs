@@ -85,8 +85,8 @@ namespace MarketHeatMapPanel.Renderers.TreeMarRenderer
         {
             base.OnThemeChanged();
             // Overrides the base theme fonts; these are the sizes GetFont measures against.
-            this.PrimaryFont = Fonts.UbuntuMedium10;
-            this.SecondaryFont = Fonts.UbuntuMedium12;
+            this.PrimaryFont = Resources.Fonts.UbuntuMedium10;
+            this.SecondaryFont = Resources.Fonts.UbuntuMedium12;
         }
         #endregion
 
@@ -117,7 +117,7 @@ namespace MarketHeatMapPanel.Renderers.TreeMarRenderer
 
                 if (width > Math.Max(symboSize.Width, valueSize.Width) && height > Math.Max(symboSize.Height, valueSize.Height))
                 {
-                    return (Fonts.UbuntuMedium12, Fonts.UbuntuMedium18);
+                    return (Resources.Fonts.UbuntuMedium12, Resources.Fonts.UbuntuMedium18);
                 }
 
             }
@@ -136,7 +136,7 @@ namespace MarketHeatMapPanel.Renderers.TreeMarRenderer
 
                 if (width > Math.Max(symboSize.Width, valueSize.Width) && height > Math.Max(symboSize.Height, valueSize.Height))
                 {
-                    return (Fonts.UbuntuMedium7, Fonts.UbuntuMedium10);
+                    return (Resources.Fonts.UbuntuMedium7, Resources.Fonts.UbuntuMedium10);
                 }
             }
 
