@@ -31,7 +31,7 @@ public partial class Position
         });
         foreach (var item in new[] { pnl?.GrossPnL, pnl?.NetPnL })
             if (item != null && item.Asset == null)
-                item.Asset = item.AssetID == this.Symbol.QuotingCurrency?.Id ? this.Symbol.QuotingCurrency : new Asset(item.AssetID);
+                item.Asset = this.Symbol.QuotingCurrency != null && item.AssetID == this.Symbol.QuotingCurrency.Id ? this.Symbol.QuotingCurrency : new Asset(item.AssetID);
         return pnl;
     }
 }
