@@ -13,6 +13,8 @@ public enum ConnectionDependencyBehavior
     AllConnected,
     /// <summary>The table plugin's name: its rows' connections and its own, all needed connected.</summary>
     RequireSameSourceForAll = AllConnected,
+    /// <summary>Depends on the listed connections, those of the objects it holds (the heat map's symbols).</summary>
+    Parent = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

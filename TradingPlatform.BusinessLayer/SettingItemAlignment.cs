@@ -1,6 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A setting holding a text alignment (a table column's header or cell alignment).</summary>
+/// <summary>A text alignment setting; its value is a <see cref="NativeAlignment"/>.</summary>
 public class SettingItemAlignment : SettingItem
 {
     public SettingItemAlignment()
@@ -11,4 +12,8 @@ public class SettingItemAlignment : SettingItem
     {
         this.Value = value;
     }
+        : base(name, value, sortIndex)
+    { }
+
+    public override SettingItemType Type => SettingItemType.Alignment;
 }

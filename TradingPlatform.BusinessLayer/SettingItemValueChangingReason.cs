@@ -9,4 +9,6 @@ public enum SettingItemValueChangingReason
     User = UserInput,
     /// <summary>The settings screen hands the edited value to its owner.</summary>
     CommitValue,
+    Program = Populating, // set by the program (restored settings), not typed by the user
+    UserChange = UserInput,
 }

@@ -19,4 +19,7 @@ public enum VisibilityMode
     Hide = Hidden,
     Enabled = Visible,
     HiddenSetting = HiddenInGUI, // 046's ticker tape keeps its symbols in settings, not shown
+    NeverVisible = Hidden, // the clock and CSV-import panels' name for settings kept in saved state only
+    NotVisible = Hidden,
+    AlwaysVisible = Visible,
 }
