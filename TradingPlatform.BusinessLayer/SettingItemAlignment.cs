@@ -1,6 +1,5 @@
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>A setting holding a text alignment (a table column's header or cell alignment).</summary>
 /// <summary>A text alignment setting; its value is a <see cref="NativeAlignment"/>.</summary>
 public class SettingItemAlignment : SettingItem
 {
@@ -8,10 +7,6 @@ public class SettingItemAlignment : SettingItem
     { }
 
     public SettingItemAlignment(string name, NativeAlignment value, int sortIndex = 0)
-        : base(name, sortIndex)
-    {
-        this.Value = value;
-    }
         : base(name, value, sortIndex)
     { }
 
