@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+public partial class Connection : ICurrentDateTimeProvider
+{
+    /// <summary>The connection's server time (UTC).</summary>
+    public DateTime DateTimeUtcNow => this.ServerTime;
+}

@@ -1,0 +1,5 @@
+namespace TradingPlatform.BusinessLayer;
+
+public sealed partial class TimeUtils : ICurrentDateTimeProvider
+{
+}
