@@ -59,7 +59,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
 
             // The source symbol travels with the clipboard and is used by paste to decide on
             // confirmation.
-            Chart.Clipboard = new ChartClipboard(chart.Model?.Symbol, drawings);
+            Chart.Clipboard = new ChartClipboardData(chart.Model?.Symbol, drawings);
         }
 
         /// <summary>
