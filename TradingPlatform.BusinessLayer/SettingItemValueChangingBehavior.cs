@@ -8,4 +8,5 @@ public enum SettingItemValueChangingBehavior
     Immediately,
     Hide,
     Immediate = Immediately,
+    WithRedrawing = Immediately, // the renderers' settings: applied (and redrawn) as soon as changed
 }

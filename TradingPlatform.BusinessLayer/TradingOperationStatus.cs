@@ -6,4 +6,5 @@ public enum TradingOperationStatus
     Success,
     NotAllowed,
     Allowed = Success,
+    Succeeded = Success,
 }

@@ -15,4 +15,7 @@ public enum VisibilityMode
     Invisible = Hidden,
     VisibleInOnlyEditMode = ALL + 1,
     Advanced,
+    Never = Hidden, // the chart tools' settings that are never shown
+    HiddenByDefault = Hidden,
+    Internal = HiddenInGUI, // kept in settings, not shown
 }

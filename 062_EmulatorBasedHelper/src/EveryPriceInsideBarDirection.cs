@@ -8,4 +8,7 @@ public enum EveryPriceInsideBarDirection
     ByBarDirection,
     FromHighToLow,
     FromLowToHigh,
+    Auto = ByBarDirection, // the names 007's quote builders use
+    Up = FromLowToHigh,
+    Down = FromHighToLow,
 }
