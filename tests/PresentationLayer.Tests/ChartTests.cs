@@ -1,8 +1,11 @@
+using EmulatorBasedHelper;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace PresentationLayer.Tests;
 
-/// <summary>The chart's command processor: commands run through it and are undone and redone in order.</summary>
+/// <summary>The chart's command processor (undo/redo) and the replay's depth quote synthesis from history bars.</summary>
 public class ChartTests
 {
     /// <summary>A chart command that adds a value to a list (as adding a drawing adds it to the chart's drawings).</summary>
@@ -44,5 +47,23 @@ public class ChartTests
         Assert.False(processor.CanRedo());
         processor.Undo();
         Assert.Equal([1], values);
+    }
+
+    [Fact]
+    public void Ohlc_depth_builder_makes_four_book_snapshots_a_tick_apart_with_a_quarter_of_the_volume_each()
+    {
+        // The replay's quote builders are internal to the library; OhlcDomQuotesBuilder(symbol, fixedVolume, volume, offsetInTicks).
+        var symbol = new MessageSymbol("S1") { VariableTickList = [new VariableTick(0.5)], MinLot = 1, MaxLot = 100, LotStep = 1 };
+        var type = typeof(IChartCommandProcessor).Assembly.GetType("QuotesBuilders.OhlcDomQuotesBuilder");
+        var builder = Activator.CreateInstance(type, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public,
+            null, [symbol, false, 0.0, 1], null);
+        var bar = new HistoryItemBar { TicksLeft = new DateTime(2026, 1, 5, 10, 0, 0, DateTimeKind.Utc).Ticks, Open = 100, High = 102, Low = 99, Close = 101, Volume = 10 };
+
+        var quotes = ((IEnumerable<QuotesHolder>)type.GetMethod("Build").Invoke(builder, [new IHistoryItem[] { bar }])).ToList();
+
+        Assert.Equal([100, 102, 99, 101], quotes.Select(q => q.Dom.Asks[0].Price));
+        Assert.Equal([99.5, 101.5, 98.5, 100.5], quotes.Select(q => q.Dom.Bids[0].Price));
+        Assert.All(quotes, q => Assert.Equal(2, q.Dom.Bids[0].Size)); // a quarter of 10 is 2.5, rounded down to the lot step
+        Assert.Equal(8, quotes.SelectMany(q => q.Dom.Bids.Concat(q.Dom.Asks)).Select(l => l.Id).Distinct().Count());
     }
 }
