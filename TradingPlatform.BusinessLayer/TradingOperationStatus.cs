@@ -7,4 +7,5 @@ public enum TradingOperationStatus
     NotAllowed,
     Allowed = Success,
     OK = Success, // the history exporter's name for an allowed rule check
+    Succeeded = Success,
 }

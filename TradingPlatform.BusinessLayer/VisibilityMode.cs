@@ -22,4 +22,7 @@ public enum VisibilityMode
     NeverVisible = Hidden, // the clock and CSV-import panels' name for settings kept in saved state only
     NotVisible = Hidden,
     AlwaysVisible = Visible,
+    Never = Hidden, // the chart tools' settings that are never shown
+    HiddenByDefault = Hidden,
+    Internal = HiddenInGUI, // kept in settings, not shown
 }
