@@ -1,10 +1,5 @@
 namespace TradingPlatform.BusinessLayer.Chart;
 
-/// <summary>A saved template of a chart object's settings (a drawing's, an indicator's), listed by name.</summary>
-public interface IChartObjectTemplate
-{
-    string Name { get; }
-    string Group { get; }
 /// <summary>A saved template of a chart object's settings (a drawing tool's, a renderer's): its name, group and settings.</summary>
 public interface IChartObjectTemplate
 {
