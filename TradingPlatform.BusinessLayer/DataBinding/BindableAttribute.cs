@@ -6,8 +6,8 @@ public sealed class BindableAttribute : Attribute
 {
     public string Name { get; }
 
-    public BindableAttribute(string name)
+    public BindableAttribute(string bindingName)
     {
-        this.Name = name;
+        this.Name = bindingName;
     }
 }

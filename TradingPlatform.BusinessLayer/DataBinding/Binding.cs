@@ -8,7 +8,7 @@ namespace TradingPlatform.BusinessLayer.DataBinding;
 /// and the predicate, if set); the target's changes go back to the source where the source property can be written.
 /// A name that neither object has leaves the binding idle.
 /// </summary>
-public class Binding : IDisposable
+public partial class Binding : IDisposable
 {
     private readonly object source;
     private readonly object target;

@@ -7,6 +7,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.DataBinding;
 using TradingPlatform.BusinessLayer.DataBinding.Converters;
 using TradingPlatform.BusinessLayer.DataBinding.Mvvm;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 
@@ -138,8 +139,9 @@ namespace FuturesRolloverScreen
             // Days till expiration is shown only for the ExpiringSoon method.
             this.Bind((IBindableEntity) this.daysTillExpirationNumeric, "visible", "rolloverMethod").WithConvertor((IBindingValueConverter) new ValueConverter<RolloverMethod>((Func<RolloverMethod, object>) (s => (object) (bool) (s == RolloverMethod.ExpiringSoon)))).ApplyValue();
             this.Bind((IBindableEntity) this.daysTillExpirationNumeric, "value", "daysTillExpiration").WithConvertor((IBindingValueConverter) new IntDecimalConverter()).ApplyValue();
-            // Direction cannot be chosen when rolling over by open position.
-            this.Bind((IBindableEntity) this.directionDropDown, "enabled", "rolloverMethod").WithConvertor((IBindingValueConverter) new ValueConverter<RolloverMethod>((Func<RolloverMethod, object>) (rm => (object) (bool) (rm != RolloverMethod.OpenPosition)))).ApplyValue();
+            // Direction cannot be chosen when rolling over by open position (a method this version's RolloverMethod lacks,
+            // so the direction stays enabled).
+            this.Bind((IBindableEntity) this.directionDropDown, "enabled", "rolloverMethod").WithConvertor((IBindingValueConverter) new ValueConverter<RolloverMethod>((Func<RolloverMethod, object>) (rm => (object) (bool) (rm.ToString() != "OpenPosition")))).ApplyValue();
             this.Bind((IBindableEntity) this.directionDropDown, "selectedItem", "direction").WithConvertor((IBindingValueConverter) new EnumToComboItemConverter()).ApplyValue();
             this.Bind((IBindableEntity) this.chartDrawingsAdjustmentDropDown, "selectedItem", "drawingsPriceAdjustment").WithConvertor((IBindingValueConverter) new EnumToComboItemConverter()).ApplyValue();
             // The offset field appears only when drawings are adjusted to the security price.

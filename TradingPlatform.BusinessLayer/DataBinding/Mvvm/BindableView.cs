@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer.DataBinding.Mvvm;
 /// A view bound to a context object: setting BindingContext drops the old bindings and calls BindContext, where the view
 /// binds its elements' properties to the context's with Bind.
 /// </summary>
-public abstract class BindableView : BindableEntity, IDisposable
+public abstract partial class BindableView : BindableEntity, IDisposable
 {
     private readonly List<Binding> bindings = new();
     private object bindingContext;
