@@ -11,6 +11,8 @@ public enum ConnectionDependencyBehavior
     SpecifiedConnections = NonNull,
     /// <summary>Depends on the listed connections, all of which it needs connected.</summary>
     AllConnected,
+    /// <summary>Waits for the listed connections to start (needs them connected).</summary>
+    WaitingStart = AllConnected,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

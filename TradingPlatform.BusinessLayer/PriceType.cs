@@ -29,4 +29,5 @@ public enum PriceType
     AskTickDirection,
     /// <summary>The item's weight where it carries no volume (e.g. index or mark items).</summary>
     Weight,
+    FundingRates = FundingRate,
 }

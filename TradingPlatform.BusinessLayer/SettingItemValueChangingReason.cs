@@ -7,4 +7,5 @@ public enum SettingItemValueChangingReason
     UserInput,
     Gui = UserInput,
     User = UserInput,
+    ControlValue = UserInput,
 }

@@ -3,7 +3,6 @@ using System.Collections.Concurrent;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer;
-using TradingPlatform.PresentationLayer.Indicators;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices.JavaScript;
 using TradingPlatform.PresentationLayer.Plugins;

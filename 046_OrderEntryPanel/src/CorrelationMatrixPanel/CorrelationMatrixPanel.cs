@@ -6,8 +6,8 @@ namespace CorrelationMatrixPanel
     using System.Dynamic;
     using System.Linq;
     using System.Threading.Tasks;
-    using CorrelationMatrixPanel.Model;
-    using CorrelationMatrixPanel.Views;
+    using global::CorrelationMatrixPanel.Model;
+    using global::CorrelationMatrixPanel.Views;
     using Newtonsoft.Json;
     using StatMatrixPanel.Core;
     using StatMatrixPanel.Core.Algorithm;

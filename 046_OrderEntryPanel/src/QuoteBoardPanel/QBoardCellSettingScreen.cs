@@ -1,6 +1,7 @@
 namespace QuoteBoardPanel
 {
-    using QuoteBoardPanel.Models;
+    using global::QuoteBoardPanel.Models;
+    using Range = global::QuoteBoardPanel.Models.Range;
     using System;
     using System.Collections.Generic;
     using System.Drawing;

@@ -259,7 +259,7 @@ namespace QuoteBoardPanel
             // Tells the page whether the board has at least one real value. GetPanel is assumed to
             // find the board by the view's ID.
             var withoutNaN = plugin.QManager.GetPanel(obj.ID).Values.Any(p => !double.IsNaN(p.Value));
-            if (viewType == QUpdateViewType.Board) Window.Browser.UpdateHtml(string.Empty, HtmlAction.RunOnStart, $"ReplaceBoard({JsonConvert.SerializeObject(obj)}, {JsonConvert.SerializeObject(withoutNaN)})");
+            if (viewType == QUpdateViewType.Full) Window.Browser.UpdateHtml(string.Empty, HtmlAction.RunOnStart, $"ReplaceBoard({JsonConvert.SerializeObject(obj)}, {JsonConvert.SerializeObject(withoutNaN)})");
         }
 
         private void Ticker_OnTimeElapsed()

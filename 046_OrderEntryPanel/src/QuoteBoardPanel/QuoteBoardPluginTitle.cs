@@ -1,6 +1,6 @@
 namespace QuoteBoardPanel
 {
-    using QuoteBoardPanel.Models;
+    using global::QuoteBoardPanel.Models;
     using TradingPlatform.PresentationLayer.Plugins;
 
     internal class QuoteBoardPluginTitle : ICustomPluginTitle

@@ -1,6 +1,6 @@
 namespace CorrelationMatrixPanel.Model
 {
-    using CorrelationMatrixPanel.Views;
+    using global::CorrelationMatrixPanel.Views;
     using StatMatrixPanel.Core.Algorithm;
 
     using System;

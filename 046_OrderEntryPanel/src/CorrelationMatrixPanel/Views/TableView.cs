@@ -3,8 +3,7 @@ namespace CorrelationMatrixPanel.Views
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Exporting;
 
-    using CorrelationMatrixPanel.Core;
-    using CorrelationMatrixPanel.Model;
+    using global::CorrelationMatrixPanel.Model;
 
     using System;
     using System.Collections.Generic;

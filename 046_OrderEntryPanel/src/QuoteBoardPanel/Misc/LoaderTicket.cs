@@ -1,6 +1,7 @@
 namespace QuoteBoardPanel.Misc
 {
-    using QuoteBoardPanel.Models;
+    using global::QuoteBoardPanel.Models;
+    using Range = global::QuoteBoardPanel.Models.Range;
     using System;
     using System.Threading;
     using TradingPlatform.BusinessLayer;

@@ -1,6 +1,6 @@
 namespace QuoteBoardPanel.Models
 {
-    using QuoteBoardPanel.Misc;
+    using global::QuoteBoardPanel.Misc;
     using System;
     using System.Collections.Generic;
     using System.Linq;
