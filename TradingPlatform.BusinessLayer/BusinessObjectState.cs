@@ -8,4 +8,5 @@ public enum BusinessObjectState
     Deleted,
     Fully,
     Fine = Real,
+    Disconnected,
 }

@@ -13,6 +13,8 @@ public enum ConnectionDependencyBehavior
     AllConnected,
     /// <summary>Waits for the listed connections to start (needs them connected).</summary>
     WaitingStart = AllConnected,
+    /// <summary>Depends on the listed connections (hidden while they are offline).</summary>
+    HideWhenOffline = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

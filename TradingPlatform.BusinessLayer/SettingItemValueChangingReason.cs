@@ -8,4 +8,6 @@ public enum SettingItemValueChangingReason
     Gui = UserInput,
     User = UserInput,
     ControlValue = UserInput,
+    /// <summary>Read back from storage (the value a setting has until something else changes it).</summary>
+    Deserialization = Populating,
 }

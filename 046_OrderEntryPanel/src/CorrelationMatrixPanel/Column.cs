@@ -14,6 +14,12 @@ namespace CorrelationMatrixPanel
     {
         /// Calculation params for this symbol/column
         public List<Cell> Cells { get; private set; }
+
+        public Column(Symbol symbol)
+        {
+            this.Symbol = symbol;
+            this.Cells = new List<Cell>();
+        }
         /// <summary>
         /// Symbol definition
         /// </summary>

@@ -1045,8 +1045,8 @@ namespace CorrelationMatrixPanel
             // All three conditions are required. Computing while the loader is still fetching
             // history, or while a previous computation runs, would produce a matrix from partial
             // data. With no columns there is nothing to draw.
-            if (this.correlationPlugin.Matrix.Status == CorrelationStatus.Wait &&
-                this.correlationPlugin.Loader.Status == LoadStatus.Wait &&
+            if (this.correlationPlugin.Matrix.Status == MatrixStatus.Ready &&
+                this.correlationPlugin.Loader.Status == LoaderStatus.Ready &&
                 this.correlationPlugin.Matrix.Columns.Any())
             {
                 // calculate matrix

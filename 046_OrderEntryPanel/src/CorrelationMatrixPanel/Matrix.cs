@@ -4,6 +4,7 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using StatMatrixPanel;
+using PeriodManager = StatMatrixPanel.PeriodManager;
 using StatMatrixPanel.Core.Algorithm;
 using TradingPlatform.BusinessLayer;
 

@@ -137,7 +137,7 @@ namespace CorrelationMatrixPanel.Views
                     {
                         continue;
                     }
-                    if (this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[1] && currCell.State != CellState.Unique)
+                    if (this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[1] && currCell.State != CellState.Working)
                     {
                         continue;
                     }
@@ -179,7 +179,7 @@ namespace CorrelationMatrixPanel.Views
                     // Export keeps the full grid shape and blanks the hidden half with empty
                     // strings rather than removing those cells.
                     if ((this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[0] && currCell.State == CellState.Dublicate) ||
-                        (this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[1] && currCell.State == CellState.Unique))
+                        (this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[1] && currCell.State == CellState.Working))
                     {
                         exportCell.Value = string.Empty;
                         exportCell.FormattedValue = string.Empty;
