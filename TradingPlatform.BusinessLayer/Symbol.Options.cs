@@ -14,6 +14,8 @@ public partial class Symbol
         this.ExpirationDate = message.ExpirationDate;
         this.StrikePrice = message.StrikePrice;
         this.OptionType = message.OptionType;
+        this.Root = message.Root;
+        this.FutureContractType = message.FutureContractType;
         if (message.UnderlierId != null)
             this.Underlier = this.Connection?.BusinessObjects.GetSymbol(message.UnderlierId) ?? this.Underlier;
     }

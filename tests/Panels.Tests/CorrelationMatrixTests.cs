@@ -57,6 +57,26 @@ public class HistoryTestVendor : Vendor
         return (connection.Value.BusinessObjects.GetSymbol("HA"), connection.Value.BusinessObjects.GetSymbol("HB"));
     }
 
+    /// <summary>Two contracts of one root: the front one expires in two days, the next in three months.</summary>
+    public static (Symbol, Symbol) TwoFutures(double frontVolume, double nextVolume)
+    {
+        var vendor = (HistoryTestVendor)connection.Value.Vendor;
+        var now = DateTime.UtcNow;
+        foreach (var (id, expiration, volume) in new[] { ("ESF", now.AddDays(2), frontVolume), ("ESN", now.AddMonths(3), nextVolume) })
+        {
+            vendor.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.25, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, SymbolType = SymbolType.Futures, Root = "ES", ExpirationDate = expiration });
+            vendor.PushMessage(new DayBar(id, now) { Volume = volume });
+        }
+        return (connection.Value.BusinessObjects.GetSymbol("ESF"), connection.Value.BusinessObjects.GetSymbol("ESN"));
+    }
+
+    public override IList<MessageSymbolInfo> GetFutureContracts(GetFutureContractsRequestParameters request)
+        => request.Root != "ES" ? new List<MessageSymbolInfo>() : new List<MessageSymbolInfo>
+        {
+            new() { Id = "ESF", Name = "ESF", SymbolType = SymbolType.Futures, Root = "ES" },
+            new() { Id = "ESN", Name = "ESN", SymbolType = SymbolType.Futures, Root = "ES" },
+        };
+
     public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters request)
     {
         var period = (request.Aggregation as HistoryAggregationTime)?.Period ?? Period.MIN1;

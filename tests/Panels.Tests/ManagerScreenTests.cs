@@ -13,9 +13,40 @@ public class ManagerScreenTests
     /// <summary>Puts a host service (an Application.Instance member) in place of the headless one.</summary>
     internal static void SetHostService(string property, object service)
     {
-        var children = (Dictionary<string, object>)typeof(Headless).GetField("children", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(Headless.InstallApplication())!;
+        var host = Headless.InstallApplication();
+        var children = (Dictionary<string, object>)typeof(Headless).GetField("children", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue((host as WorkspacesHost)?.Inner ?? host)!;
         lock (children)
             children["get_" + property] = service;
+    }
+
+    /// <summary>The host with open workspaces (the headless host answers arrays with null): everything else goes to it.</summary>
+    public class WorkspacesHost : DispatchProxy
+    {
+        internal IApplication Inner;
+        internal static IWorkspace[] Workspaces = Array.Empty<IWorkspace>();
+
+        internal static void Install()
+        {
+            lock (Headless.Messages)
+            {
+                if (Headless.InstallApplication() is WorkspacesHost)
+                    return;
+                var host = Create<IApplication, WorkspacesHost>();
+                ((WorkspacesHost)(object)host).Inner = Application.Instance;
+                typeof(Application).GetProperty(nameof(Application.Instance), BindingFlags.Public | BindingFlags.Static)!.SetValue(null, host);
+            }
+        }
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+            => targetMethod.Name == "get_" + nameof(IApplication.Workspaces) ? Workspaces : targetMethod.Invoke(this.Inner, args);
+    }
+
+    public class TestWorkspace : Headless
+    {
+        internal IPlugin[] Plugins;
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+            => targetMethod.Name == "get_" + nameof(IWorkspace.Plugins) ? this.Plugins : base.Invoke(targetMethod, args);
     }
 
     [Fact]
@@ -32,6 +63,28 @@ public class ManagerScreenTests
         var added = Assert.Single(linking.Added);
         Assert.NotEqual(Color.Red.ToArgb(), added.Color.ToArgb());
         Assert.Equal(added.Color.Name, added.Name);
+    }
+
+    [Fact]
+    public void Futures_rollover_moves_an_open_panel_to_the_contract_that_trades_more()
+    {
+        var (front, next) = HistoryTestVendor.TwoFutures(frontVolume: 10, nextVolume: 50);
+        var chart = PanelTests.Open<FxCellPanel.FxCellPanel>("FxCellPanel");
+        chart.CurrentSymbol = front;
+        var workspace = DispatchProxy.Create<IWorkspace, TestWorkspace>();
+        ((TestWorkspace)(object)workspace).Plugins = new IPlugin[] { chart };
+        WorkspacesHost.Install();
+        WorkspacesHost.Workspaces = new[] { workspace };
+        var screen = PanelTests.Open<FuturesRolloverScreen.FuturesRolloverScreen>("FuturesRolloverScreen");
+
+        // the connections menu's "All" item, as the context menu runs it when it is checked
+        var view = typeof(FuturesRolloverScreen.FuturesRolloverScreen).GetField("view", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(screen)!;
+        var all = (NativeMenuItem)view.GetType().GetField("allConnectionsItem", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(view)!;
+        all.Checked = true;
+        all.ExecuteAction();
+        Headless.Raise(screen.Window.Browser, "rollovertext");
+
+        Assert.Equal(next.Id, chart.CurrentSymbol?.Id);
     }
 
     internal sealed class TestLinking : ILinkingManager
