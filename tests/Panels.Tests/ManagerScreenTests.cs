@@ -87,6 +87,58 @@ public class ManagerScreenTests
         Assert.Equal(next.Id, chart.CurrentSymbol?.Id);
     }
 
+    [Fact]
+    public void Themes_editor_deletes_the_selected_custom_theme_once_confirmed()
+    {
+        var mine = DispatchProxy.Create<ITheme, TestTheme>();
+        ((TestTheme)(object)mine).Name = "Mine";
+        var themes = DispatchProxy.Create<IThemesManager, TestThemes>();
+        var host = (TestThemes)(object)themes;
+        host.Themes = new[] { mine };
+        host.Selected = mine;
+        SetHostService(nameof(IApplication.Themes), themes);
+        var panel = PanelTests.Open<ThemesManagerScreen.ThemesManagerScreen>("ThemesManagerScreen");
+
+        Headless.Raise(panel.Window.Browser, "proceedtext");
+        Headless.Raise(panel.Window.Browser, "deletetext");
+
+        Assert.Same(mine, Assert.Single(host.Deleted));
+    }
+
+    public class TestThemes : Headless
+    {
+        internal ITheme[] Themes;
+        internal ITheme Selected;
+        internal readonly List<ITheme> Deleted = new();
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+        {
+            switch (targetMethod.Name)
+            {
+                case "get_" + nameof(IThemesManager.AvailableThemes): return this.Themes;
+                case "get_" + nameof(IThemesManager.SelectedTheme): return this.Selected;
+                case "set_" + nameof(IThemesManager.SelectedTheme): this.Selected = (ITheme)args[0]; return null;
+                case nameof(IThemesManager.DeleteTheme): this.Deleted.Add((ITheme)args[0]); return null;
+                default: return base.Invoke(targetMethod, args);
+            }
+        }
+    }
+
+    /// <summary>A user's own theme (its colours are headless).</summary>
+    public class TestTheme : Headless
+    {
+        internal string Name;
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args) => targetMethod.Name switch
+        {
+            "get_" + nameof(ITheme.Name) => this.Name,
+            "get_" + nameof(ITheme.Type) => ThemeType.Custom,
+            "get_" + nameof(ITheme.Urls) => Array.Empty<string>(),
+            nameof(ITheme.GetColorsContainer) => Create<IThemeColorsContainer>(),
+            _ => base.Invoke(targetMethod, args),
+        };
+    }
+
     internal sealed class TestLinking : ILinkingManager
     {
         public readonly List<LinkingColor> Colors = new();
