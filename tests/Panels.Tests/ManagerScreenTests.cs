@@ -1,3 +1,4 @@
+using TradingPlatform.BusinessLayer;
 using System.Drawing;
 using System.Reflection;
 using TradingPlatform.PresentationLayer.Plugins;
@@ -41,6 +42,12 @@ public class ManagerScreenTests
             => targetMethod.Name == "get_" + nameof(IApplication.Workspaces) ? Workspaces : targetMethod.Invoke(this.Inner, args);
     }
 
+    /// <summary>A panel open on a symbol (Plugin's own rollover moves it to the new contract).</summary>
+    private sealed class OpenPanel : Plugin
+    {
+        public override Symbol CurrentSymbol { get; set; }
+    }
+
     public class TestWorkspace : Headless
     {
         internal IPlugin[] Plugins;
@@ -69,8 +76,7 @@ public class ManagerScreenTests
     public void Futures_rollover_moves_an_open_panel_to_the_contract_that_trades_more()
     {
         var (front, next) = HistoryTestVendor.TwoFutures(frontVolume: 10, nextVolume: 50);
-        var chart = PanelTests.Open<FxCellPanel.FxCellPanel>("FxCellPanel");
-        chart.CurrentSymbol = front;
+        var chart = new OpenPanel { CurrentSymbol = front };
         var workspace = DispatchProxy.Create<IWorkspace, TestWorkspace>();
         ((TestWorkspace)(object)workspace).Plugins = new IPlugin[] { chart };
         WorkspacesHost.Install();
