@@ -15,6 +15,10 @@ public enum ConnectionDependencyBehavior
     RequireSameSourceForAll = AllConnected,
     /// <summary>Depends on the listed connections, those of the objects it holds (the heat map's symbols).</summary>
     Parent = NonNull,
+    /// <summary>Waits for the listed connections to start (needs them connected).</summary>
+    WaitingStart = AllConnected,
+    /// <summary>Depends on the listed connections (hidden while they are offline).</summary>
+    HideWhenOffline = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -11,4 +11,7 @@ public enum SettingItemValueChangingReason
     CommitValue,
     Program = Populating, // set by the program (restored settings), not typed by the user
     UserChange = UserInput,
+    ControlValue = UserInput,
+    /// <summary>Read back from storage (the value a setting has until something else changes it).</summary>
+    Deserialization = Populating,
 }
