@@ -65,7 +65,7 @@ public sealed partial class ConnectionsManager
     }
 
     internal void OnConnectionStateChanged(Connection connection, ConnectionStateChangedEventArgs e)
-        => this.ConnectionStateChanged?.Invoke(connection, e);
+        => this.ConnectionStateChanged.InvokeSafely(connection, e);
 
     /// <summary>The metadata of the vendor type, read from its static GetVendorMetaData.</summary>
     internal static VendorMetaData GetMetaData(Type vendorType)

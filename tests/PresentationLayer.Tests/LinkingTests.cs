@@ -13,7 +13,7 @@ public class TestLinkingManager : ILinkingManager
     private readonly Dictionary<(string, string), object> state = new();
 
     public LinkingScope[] AllScopes { get; } = { LinkingScope.Symbol, LinkingScope.Account };
-    public LinkingColor[] AllColors { get; } = { new("Red", Color.Red), new("Green", Color.Green) };
+    public LinkingColor[] AllColors { get; } = { new("Red", Color.Red), new("Green", Color.Green), new("Blue", Color.Blue) };
 
     public event EventHandler<LinkingParametersEventArgs>? StateChanged;
     public event EventHandler<LinkingEventArgs>? ColorUpdated;

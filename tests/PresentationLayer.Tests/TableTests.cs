@@ -209,9 +209,9 @@ public class TableTests
         ((QuoteItem)plugin.Table.RowsArray[1].item).Quote = symbol;
         var follower = new LinkedPlugin();
         plugin.PluginState = follower.PluginState = PluginState.InitializeApplication;
-        var red = TestApplication.Linking.AllColors[0];
-        plugin.LinkingService.SelectedColor = red;
-        follower.LinkingService.SelectedColor = red;
+        var colour = TestApplication.Linking.AllColors[2];   // a group no other test links in
+        plugin.LinkingService.SelectedColor = colour;
+        follower.LinkingService.SelectedColor = colour;
 
         plugin.LinkingService.UseTableAsSource();
         plugin.Table.SelectRow(plugin.Table.RowsArray[1].item.ItemId);
