@@ -5,6 +5,7 @@ public enum DateTimeRangeType
 {
     Backward,
     Custom,
+    Backwards = Backward,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

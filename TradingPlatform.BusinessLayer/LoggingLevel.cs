@@ -20,4 +20,8 @@ public enum LoggingLevel
     Application,
     TimeStamp,
     High,
+    Order,
+    OrderFill,
+    Strategy,
+    Helpers,
 }

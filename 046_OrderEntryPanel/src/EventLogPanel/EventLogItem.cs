@@ -82,7 +82,7 @@ namespace EventLogPanel
         /// Date columns return the converted DateTime as Value so sorting by ByDateTime compares
         /// real times, while FormattedValue carries the display text.
         /// </summary>
-        public override (object Value, string FormattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             var eventItem = (ApplicationLoggerEvent)this.DataObject;
             string formattedValue = null;

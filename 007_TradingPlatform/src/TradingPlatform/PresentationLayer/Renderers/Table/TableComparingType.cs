@@ -28,6 +28,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         // The numeric kinds as TableColumn names them (each sorts as a number).
         Numeric = Double,
         NumericNegative = Int,
-        MultiNumeric = Long
+        MultiNumeric = Long,
+        // the names the panels use
+        ByString = String,
+        ByDateTime = DateTime
     }
 }

@@ -543,6 +543,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Plugins.PluginParameters
         PlatformSelectorUsing24HrsTime = DATETIME, // the date-time page of the builder
         Range,
         dateTimePickers,
+        Short = Classic, // the panels' date-only range picker
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
