@@ -6,6 +6,8 @@ public enum DateTimeRangeType
     Backward,
     Custom,
     Backwards = Backward,
+    Previous = Backward,
+    Current,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>
@@ -26,13 +28,14 @@ public partial class DateTimeRange
         this.RangeType = other.RangeType;
         this.from = other.from;
         this.to = other.to;
+        this.offset = other.offset;
     }
 
     /// <summary>Start: the fixed start of a Custom range, else now (UTC) less the period.</summary>
-    public DateTime From => this.RangeType == DateTimeRangeType.Custom ? this.from : this.GetFrom(DateTime.UtcNow);
+    public DateTime From => this.RangeType == DateTimeRangeType.Custom ? this.from : this.RangeType == DateTimeRangeType.Current ? this.GetCurrentBounds().From : this.GetFrom(DateTime.UtcNow);
 
     /// <summary>End: the fixed end of a Custom range, else now (UTC).</summary>
-    public DateTime To => this.RangeType == DateTimeRangeType.Custom ? this.to : DateTime.UtcNow;
+    public DateTime To => this.RangeType == DateTimeRangeType.Custom ? this.to : this.RangeType == DateTimeRangeType.Current ? this.GetCurrentBounds().To : DateTime.UtcNow;
 
     /// <summary>Makes this a fixed (Custom) range of these bounds.</summary>
     public void SetRange(DateTime from, DateTime to)

@@ -3,6 +3,7 @@ namespace OrdersHistoryPanel
     using System;
     using System.Collections.Generic;
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers.Table;
 
