@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Utils;
 
 /// <summary>An alert for the user (from an alert's action, a strategy...): its name, text, symbol and connection.</summary>
-public class Alert
+public partial class Alert
 {
     public string Name { get; set; }
     public string Text { get; set; }

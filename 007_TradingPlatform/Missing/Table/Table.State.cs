@@ -231,7 +231,7 @@ public partial class Table
 
     #region Columns
     /// <summary>The columns in display order (what the header and rows are drawn from).</summary>
-    private void UpdateSortedColumns()
+    public void UpdateSortedColumns()
     {
         sortedColumns = _columns.OrderBy(c => c.DisplayIndex).ToList();
         bg.IsDirty = true;

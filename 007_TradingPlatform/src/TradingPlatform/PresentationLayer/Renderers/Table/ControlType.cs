@@ -28,6 +28,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Гистограмма.
         /// </summary>
-        Histogram
+        Histogram,
+        PushButton = Button // the panels' name
     }
 }

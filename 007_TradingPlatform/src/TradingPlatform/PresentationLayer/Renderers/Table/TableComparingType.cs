@@ -31,6 +31,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         MultiNumeric = Long,
         // the names the panels use
         ByString = String,
-        ByDateTime = DateTime
+        ByDateTime = DateTime,
+        Number = Double,
+        Time = DateTime,
+        Text = String
     }
 }

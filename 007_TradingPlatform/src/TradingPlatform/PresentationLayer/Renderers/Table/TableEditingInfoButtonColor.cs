@@ -28,6 +28,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Опасность.
         /// </summary>
-        Danger
+        Danger,
+        // the panels' names (confirm red, ignore orange)
+        Red = Danger,
+        Orange = Warning
     }
 }
