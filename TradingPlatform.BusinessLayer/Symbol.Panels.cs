@@ -19,3 +19,9 @@ public partial class Symbol
     /// <summary>The value of a quantity (in lots) at a price, in the quoting currency: price × quantity × lot size (the side does not change it).</summary>
     public double CalculateValue(Side side, double price, double quantity) => price * quantity * this.LotSize;
 }
+
+public partial class Symbol
+{
+    /// <summary>How the symbol's quantity is counted (the vendor's MessageSymbol.QuotingType).</summary>
+    public SymbolQuotingType QuotingType { get; internal set; }
+}

@@ -82,6 +82,7 @@ public partial class Symbol
         this.Description = message.Description;
         this.SymbolType = message.SymbolType;
         this.LotSize = message.LotSize;
+        this.QuotingType = message.QuotingType;
         this.MinLot = message.MinLot;
         this.MaxLot = message.MaxLot;
         this.LotStep = message.LotStep;

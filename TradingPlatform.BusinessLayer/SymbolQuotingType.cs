@@ -31,4 +31,7 @@ public enum SymbolQuotingType
     /// <summary>Quantities in contracts, each worth the tick cost per tick (035's ProjectX futures).</summary>
     PerContract = TickCost,
     FuturesStyle = 800,
+    /// <summary>The currency exposure's names: quantities in lots of the lot size; in ticks of the variable tick list's tick cost.</summary>
+    QuotingByTicks = LotSize,
+    QuotingByVariableTicks = TickCost,
 }

@@ -33,4 +33,5 @@ public enum SymbolType
     Economic,
     Cryptocurrency = Crypto,
     Cfd = CFD,
+    OptionsSeries = 110,
 }
