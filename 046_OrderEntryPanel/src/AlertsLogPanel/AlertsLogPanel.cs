@@ -348,8 +348,13 @@ namespace AlertsLogPanel
                 // Looks up regular symbols first, then synthetics, both matched by name and
                 // connection name. If neither matches, the symbol is null and the item is still
                 // added.
-                // (the core's Synthetic is the synthetic's settings, not a Symbol, so only Core.Instance.Symbols is searched)
+#if AREA_SYNTHETICS
+                var symbol = Core.Instance.Symbols.FirstOrDefault(s => s.Name == alert.SymbolName && s.Connection?.Name == alert.ConnectionName) ??
+                             (TradingPlatform.BusinessLayer.Symbol)Core.Instance.Synthetics.FirstOrDefault(s => s.Name == alert.SymbolName && s.Connection?.Name == alert.ConnectionName);
+#else
+                // the core's Synthetic is not a Symbol yet (its synthetic-symbol area is out), so only Core.Instance.Symbols is searched
                 var symbol = Core.Instance.Symbols.FirstOrDefault(s => s.Name == alert.SymbolName && s.Connection?.Name == alert.ConnectionName);
+#endif
 
                 string timeFormat = this.timeAdditionalColumnSettings.CurrentTimeFormat;
                 string dateTimeFormat = this.dataTimeAdditionalColumnSettings.CurrentDateTimeFormat;
