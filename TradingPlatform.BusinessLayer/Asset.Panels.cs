@@ -5,9 +5,3 @@ public partial class Asset
     /// <summary>An amount of this asset as text, with the asset's id after it when <paramref name="showAssetId"/>.</summary>
     public string FormatPriceWithCurrency(double value, bool showAssetId) => new AssetFormattingDescription(this.Id, value, showAssetId).Format(value);
 }
-
-public partial class Asset
-{
-    /// <summary>An amount of this asset as text, without the asset's id.</summary>
-    public string FormatPrice(double value) => new AssetFormattingDescription(this.Id, value, false).Format(value);
-}
