@@ -27,22 +27,6 @@ internal static class ConnectionComponentsFactory
             return null;
         }
 
-        return builder
-            .낿()
-            .낒()
-            .낭()
-            .넌()
-            .냶()
-            .냎()
-            .낰()
-            .낣()
-            .냯()
-            .냬()
-            .납()
-            .낷()
-            .냂()
-            .낤()
-            .냭()
-            .너();
+        return 낙.OrderTypeBuilderExtensions.BuildAll(builder);
     }
 }
