@@ -34,4 +34,9 @@ public enum ComparingType
     /// <summary>A point in time shown as a date (044).</summary>
     UnixTime = 102,
     Int64 = Long,
+    // the names 046's reports panel maps to its table's sort kinds (a date, a date with time: distinct values, as the
+    // panel tells them apart from Time)
+    StringType = String,
+    Date = 103,
+    Datetime = 104,
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A report cell: its value and how it is shown.</summary>
-public class ReportCell
+public partial class ReportCell
 {
     public ReportCell(object value, FormattingDescription formattingDescription)
     {

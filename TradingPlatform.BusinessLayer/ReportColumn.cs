@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A report column: its header and how its cells are compared when sorted.</summary>
-public class ReportColumn
+public partial class ReportColumn
 {
     public ReportColumn(string header, ComparingType comparingType)
     {

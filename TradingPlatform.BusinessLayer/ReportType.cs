@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A report the program offers (as a vendor's report metadata describes it).</summary>
-public class ReportType : MessageReportType
+public partial class ReportType : MessageReportType
 {
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A quantity of a symbol.</summary>
-public class VolumeFormattingDescription : FormattingDescription
+public partial class VolumeFormattingDescription : FormattingDescription
 {
     public VolumeFormattingDescription(double volume, string symbolId)
     {

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.PresentationLayer;
+using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 
 namespace ReportsPanel
@@ -35,7 +36,7 @@ namespace ReportsPanel
         /// A formatter, when present, replaces the raw label. The raw value is still returned for
         /// sorting.
         /// </summary>
-        public override (object cellValue, string cellText) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             var v = this.dataValues[columnIndex];
             string label = this.dataLabels[columnIndex];

@@ -124,7 +124,7 @@ namespace ReportsPanel
                 var margin = this.NonClientMargin;
                 // The extra 165 on the left keeps the table from covering the selector and
                 // settings column.
-                this.table.Layout.Margin = new WindowMargin(margin.Left + 165, margin.Top, margin.Right, margin.Bottom);
+                this.table.Layout.Margin = new NativeThickness(margin.Left + 165, margin.Top, margin.Right, margin.Bottom);
             }
         }
 

@@ -34,6 +34,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         ByDateTime = DateTime,
         Number = Double,
         Time = DateTime,
-        Text = String
+        Text = String,
+        // the names 046's reports panel uses
+        StringType = String,
+        Date = DateTime,
+        Datetime = DateTime
     }
 }

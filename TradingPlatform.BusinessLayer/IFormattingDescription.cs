@@ -1,0 +1,7 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>A formatting that holds its value and gives its text.</summary>
+public interface IFormattingDescription
+{
+    string GetFormattedData();
+}
