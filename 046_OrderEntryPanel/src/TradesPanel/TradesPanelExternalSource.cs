@@ -193,7 +193,7 @@ namespace TradesPanel
         /// Returns the raw value, used for sorting and grouping, together with its display text. A
         /// null formattedValue falls back to value.ToString() at the end.
         /// </summary>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             var trade = (DataObject as Trade);
 
