@@ -15,6 +15,7 @@ public partial class BusinessObjects
             return;
         var asset = this.GetOrCreateAsset(message.Id);
         asset.Name = message.Name ?? message.Id;
+        asset.IsoCode = message.IsoCode;
     }
 
     internal void AddOrUpdate(MessageExchange message)

@@ -50,7 +50,7 @@ public partial class BusinessObjects
             account.OnUpdated();
             return account;
         }
-        return this.accounts.GetOrAdd(message.AccountId, _ => new Account(message, this.connection));
+        return this.accounts.GetOrAdd(message.AccountId, _ => message is Integration.MessageCryptoAccount crypto ? new CryptoAccount(crypto, this.connection) : new Account(message, this.connection));
     }
 
     internal void Clear()

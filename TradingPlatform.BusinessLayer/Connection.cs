@@ -72,6 +72,8 @@ public partial class Connection
             this.ReportProgress(40);
             foreach (var account in this.Vendor.GetAccounts(token) ?? new List<MessageAccount>())
                 this.ProcessMessage(account);
+            foreach (var balances in this.Vendor.GetCryptoAssetBalances(token) ?? new List<MessageCryptoAssetBalances>())
+                this.ProcessMessage(balances);
             this.ReportProgress(60);
             foreach (var symbol in this.Vendor.GetSymbols(token) ?? new List<MessageSymbol>())
                 this.ProcessMessage(symbol);
@@ -165,6 +167,9 @@ public partial class Connection
                     break;
                 case MessageAccount account:
                     this.BusinessObjects.AddOrUpdate(account);
+                    break;
+                case MessageCryptoAssetBalances cryptoBalances:
+                    this.BusinessObjects.AddOrUpdate(cryptoBalances);
                     break;
                 case MessageQuote quote:
                     this.BusinessObjects.GetSymbol(quote.SymbolId)?.OnMessageQuote(quote);

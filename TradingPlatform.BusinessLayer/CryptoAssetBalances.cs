@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A crypto account's balance of one asset.</summary>
-public class CryptoAssetBalances
+public partial class CryptoAssetBalances
 {
     public Asset Asset { get; set; }
     public string AssetId { get; set; }
