@@ -19,6 +19,8 @@ public enum ConnectionDependencyBehavior
     WaitingStart = AllConnected,
     /// <summary>Depends on the listed connections (hidden while they are offline).</summary>
     HideWhenOffline = NonNull,
+    /// <summary>Needs any one connection established (the crypto balances panel).</summary>
+    IfAtLeastOneConnectionEstablished = Total,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -265,11 +265,11 @@ namespace CryptoBalancesPanel
             this.table.TableFilterMenuReady += this.ShowFilterMenu;
             this.table.AfterButtonItem += this.Table_AfterButtonItem;
             this.table.TableFormatTotal += this.TableOnTableFormatTotal;
-            // Default filter condition on column 1 compared numerically with zero, set up without
+            // Default filter condition: Total (column 1) not equal to zero, set up without
             // applying it immediately.
             this.table.UpdateFilters(new List<ConditionBase>
             {
-                new TableAlertCondition(1, TableConditionType.Numeric, 0.ToString(), 0)
+                new TableAlertCondition(1, TableConditionType.NotEqual, 0.ToString(), 0)
             }, false);
 
             this.table.columns[11].ContentAlignment = DataGridViewContentAlignment.MiddleRight;

@@ -18,9 +18,9 @@ namespace CryptoBalancesPanel.Misc
     enum GroupingMode
     {
         [Description("Group by asset")]
-        ByAsset = 0,
+        AssetCombinedByName = 0,
 
         [Description("Group by connection")]
-        ByConnection = 1,
+        AssetGroupedByAccount = 1,
     }
 }
