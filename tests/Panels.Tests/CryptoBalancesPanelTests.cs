@@ -17,6 +17,7 @@ public class CryptoBalancesPanelTests
     public void A_vendor_balance_message_shows_as_the_asset_row_with_its_totals()
     {
         string account = "CRYPTO-" + Guid.NewGuid().ToString("N")[..6], coin = "C" + Guid.NewGuid().ToString("N")[..6];
+        Push(new MessageCryptoAccount { AccountId = account, AccountName = account });
         Push(Balance(account, coin, 2, 0.04, 2400));
 
         var panel = TablePanelHost.Open<CryptoBalancesPanel.CryptoBalancesPanel>("CryptoBalancesPanel");
