@@ -15,6 +15,7 @@ public sealed partial class CustomSessionsManager
             this.containers.RemoveAll(c => c.Id == container.Id);
             this.containers.Add(container);
         }
+        this.OnAdded(container);
     }
 
     /// <summary>

@@ -11,4 +11,6 @@ public enum EntityLifecycle
     Deleted = Removed,
     /// <summary>An entity that can be removed by its user (alert monitors rebuild their conditions for it).</summary>
     Removable,
+    /// <summary>An entity about to be removed (its users let go of it).</summary>
+    Removing,
 }
