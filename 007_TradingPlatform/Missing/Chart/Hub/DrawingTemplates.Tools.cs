@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public void ApplyTemplate(IChartObjectTemplate template, ICustomizable tool, Chart chart)
         {
             this.ApplyTemplate(template, tool);
-            chart?.Refresh();
+            chart?.RedrawBuffer();
         }
     }
 }

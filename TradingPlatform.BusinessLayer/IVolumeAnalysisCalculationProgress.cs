@@ -1,0 +1,21 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>The course of a volume analysis calculation over a history: its state, the bar it reached, its abort.</summary>
+public interface IVolumeAnalysisCalculationProgress
+{
+    VolumeAnalysisCalculationState State { get; }
+
+    /// <summary>The index of the bar the calculation has reached.</summary>
+    int ProgressBarIndex { get; }
+
+    bool IsAborted { get; }
+
+    event EventHandler<VolumeAnalysisTaskEventArgs> StateChanged;
+
+    event EventHandler<VolumeAnalysisTaskEventArgs> ProgressChanged;
+
+    void AbortLoading();
+
+    /// <summary>Waits until the calculation ends or the token is cancelled.</summary>
+    void Wait(CancellationToken token);
+}
