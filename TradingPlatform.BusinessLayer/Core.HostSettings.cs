@@ -27,16 +27,23 @@ public sealed partial class Core
         }
     }
 
-    /// <summary>Adds a synthetic, or takes the new one in place of the one of the same id.</summary>
+    /// <summary>Adds a synthetic, or takes the new one in place of the one of the same id (raising Added, or Updated
+    /// where this one is already held).</summary>
     public void AddSynthetic(Synthetic synthetic)
     {
         if (synthetic == null)
             return;
+        bool added;
         lock (this.synthetics)
         {
+            added = !this.synthetics.Contains(synthetic);
             this.synthetics.RemoveAll(s => s.Id == synthetic.Id);
             this.synthetics.Add(synthetic);
         }
+        if (added)
+            this.SyntheticAdded?.Invoke(synthetic);
+        else
+            this.SyntheticUpdated?.Invoke(synthetic);
     }
 
     /// <summary>The user's historical symbols (a copy).</summary>
