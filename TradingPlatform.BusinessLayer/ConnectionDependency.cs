@@ -19,6 +19,8 @@ public enum ConnectionDependencyBehavior
     WaitingStart = AllConnected,
     /// <summary>Depends on the listed connections (hidden while they are offline).</summary>
     HideWhenOffline = NonNull,
+    /// <summary>Depends on the listed connections, any of them (the synthetics screen: its synthetics' legs).</summary>
+    AnyConnection = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -34,4 +34,6 @@ public enum SymbolType
     Cryptocurrency = Crypto,
     Cfd = CFD,
     OptionsSeries = 110,
+    /// <summary>Currency pairs (the synthetics screen's leg lookup names them so).</summary>
+    Currency = Forex,
 }
