@@ -21,6 +21,8 @@ public enum ConnectionDependencyBehavior
     HideWhenOffline = NonNull,
     /// <summary>Needs any one connection established (the crypto balances panel).</summary>
     IfAtLeastOneConnectionEstablished = Total,
+    /// <summary>Depends on the listed connections, any of them (the synthetics screen: its synthetics' legs).</summary>
+    AnyConnection = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>
