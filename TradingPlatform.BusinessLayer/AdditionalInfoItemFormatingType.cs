@@ -21,4 +21,12 @@ public enum AdditionalInfoItemFormatingType
     TradingValue = Money,
     /// <summary>A count or plain number (025's Deribit name).</summary>
     Number = Double,
+    /// <summary>A numeric value (the details panels' name).</summary>
+    Numeric = Double,
+    /// <summary>A margin call state (text shown as it is).</summary>
+    MarginCall = 20,
+    /// <summary>A stop out state (text shown as it is).</summary>
+    StopOut = 21,
+    /// <summary>A manually triggered state (text shown as it is).</summary>
+    ManuallyTriggered = 22,
 }

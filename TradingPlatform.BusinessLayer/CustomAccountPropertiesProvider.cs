@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The user's own names for accounts (by connection and account id); saved with the settings.</summary>
-public sealed class CustomAccountPropertiesProvider : ICustomizable
+public sealed partial class CustomAccountPropertiesProvider : ICustomizable
 {
     private const string CUSTOM_NAMES = "CustomAccountNames";
     private readonly Dictionary<string, string> names = new();

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>How a report cell's value is shown.</summary>
-public abstract class FormattingDescription
+public abstract partial class FormattingDescription
 {
     public abstract string Format(object value);
 }

@@ -29,4 +29,6 @@ public enum NettingType
     /// <summary>One position per instrument on the account, positions of several instruments side by side (011's MelviRio).</summary>
     HedgingForSingleInstrument = 111,
     Undefined = Default,
+    /// <summary>No netting rule given (the details panels' name).</summary>
+    None = Default,
 }

@@ -37,7 +37,7 @@ public partial class Table
     private int rowHeight = 19;
     public int RowHeight { get => rowHeight; set => rowHeight = value; }
     public bool ShowHeaders = true;
-    public bool HeaderVisible => ShowHeaders;
+    public bool HeaderVisible { get => ShowHeaders; set => ShowHeaders = value; }
     public bool IsIncludeTotalInScrollRender;
     public bool Autosize;
     public bool ShowUnit;

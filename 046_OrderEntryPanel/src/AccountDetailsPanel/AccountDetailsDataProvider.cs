@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.VerticalTable;
@@ -266,7 +267,7 @@ namespace AccountDetailsPanel
         /// Returns (null, null) before any account is set. When formatting is required and no
         /// formatter produced text, the result falls back to value.ToString().
         /// </summary>
-        public (object value, string formattedValue) GetValue(string key, bool RequireFormattedValue = true, bool showUnit = true)
+        public (object value, string formattedText) GetValue(string key, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string formattedValue = null;
             object value = null;

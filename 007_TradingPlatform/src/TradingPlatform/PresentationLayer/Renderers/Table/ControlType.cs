@@ -30,5 +30,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// </summary>
         Histogram,
         PushButton = Button // the panels' name
+        ,
+        /// <summary>A selector (the details panels' name).</summary>
+        ComboBox
     }
 }

@@ -13,5 +13,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// Сетка.
         /// </summary>
         Grid
+        ,
+        /// <summary>Header and grid (the details panels' name).</summary>
+        AllColumns
     }
 }
