@@ -29,4 +29,6 @@ public enum AdditionalInfoItemFormatingType
     StopOut = 21,
     /// <summary>A manually triggered state (text shown as it is).</summary>
     ManuallyTriggered = 22,
+    /// <summary>An amount in the asset the item names (CustomAssetID).</summary>
+    CustomAsset = AssetAmount,
 }

@@ -88,6 +88,7 @@ public partial class Symbol
         this.LotStep = message.LotStep;
         this.HistoryType = message.HistoryType;
         this.UpdateOptionDetails(message);
+        this.UpdateDetails(message);
         this.TickSize = message.TickSize;
         this.VariableTickList = message.VariableTickList;
         this.HistoryMetadata = message.HistoryMetadata;

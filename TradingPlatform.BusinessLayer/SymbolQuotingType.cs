@@ -34,4 +34,6 @@ public enum SymbolQuotingType
     /// <summary>The currency exposure's names: quantities in lots of the lot size; in ticks of the variable tick list's tick cost.</summary>
     QuotingByTicks = LotSize,
     QuotingByVariableTicks = TickCost,
+    /// <summary>Quoting by tick size and tick cost (the details panels' name).</summary>
+    TickSize = TickCost,
 }

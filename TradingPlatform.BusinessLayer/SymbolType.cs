@@ -34,4 +34,9 @@ public enum SymbolType
     Cryptocurrency = Crypto,
     Cfd = CFD,
     OptionsSeries = 110,
+    // the symbol details panel's names
+    Equity = Equities,
+    Fund = ETF,
+    Bond = Bonds,
+    Bitcoin = 120,
 }

@@ -8,4 +8,5 @@ public enum TradingOperationStatus
     Allowed = Success,
     OK = Success, // the history exporter's name for an allowed rule check
     Succeeded = Success,
+    Allow = Success, // the symbol details panel's name
 }

@@ -348,7 +348,7 @@ namespace SymbolDetailsPanel
                         if (columns[j] == 0)
                         {
                             // The label column is copied as its text, not as a formula.
-                            strBuilder.Append(selectedItem.GetCellValue(0).cellText);
+                            strBuilder.Append(selectedItem.GetCellValue(0).Item2);
                         }
                         else
                         {

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins.VerticalTable;
 
 namespace SymbolDetailsPanel
@@ -712,7 +713,7 @@ namespace SymbolDetailsPanel
 
                             switch (infoItem.DataType)
                             {
-                                case ComparingType.Number:
+                                case ComparingType.Integer:
                                     // Number values are unboxed directly as int, so the boxed
                                     // value must really be an int or the cast throws. Without a
                                     // custom asset, formattedValue stays null and the fallback

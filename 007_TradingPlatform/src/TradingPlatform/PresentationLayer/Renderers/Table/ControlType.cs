@@ -33,5 +33,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         ,
         /// <summary>A selector (the details panels' name).</summary>
         ComboBox
+        ,
+        /// <summary>A link drawn over a gradient (the symbol details panel's name).</summary>
+        GradientRendererLink = Link,
+        /// <summary>A numeric spinner (the symbol details panel's name).</summary>
+        NumericSpinner
     }
 }

@@ -25,5 +25,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         HorizontalOnly = Horizontal,
         VerticalOnly = Vertical,
         Both = All
+        ,
+        /// <summary>Lines around each cell (the symbol details panel's name).</summary>
+        BoxBorders = All
     }
 }

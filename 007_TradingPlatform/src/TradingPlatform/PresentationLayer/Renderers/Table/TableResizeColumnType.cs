@@ -16,5 +16,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         ,
         /// <summary>Header and grid (the details panels' name).</summary>
         AllColumns
+        ,
+        /// <summary>Every column's border (the symbol details panel's name).</summary>
+        PerAll = AllColumns
     }
 }
