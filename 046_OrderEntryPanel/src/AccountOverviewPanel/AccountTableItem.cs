@@ -164,7 +164,7 @@ namespace AccountOverviewPanel
         }
 
         /// <inheritdoc/>
-        public override (object cellValue, string cellValueString) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object, string) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             Account account = this.CurrentAccount;
             string formattedValue = null;
