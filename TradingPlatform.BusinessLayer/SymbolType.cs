@@ -36,4 +36,9 @@ public enum SymbolType
     OptionsSeries = 110,
     /// <summary>Currency pairs (the synthetics screen's leg lookup names them so).</summary>
     Currency = Forex,
+    // the symbol details panel's names
+    Equity = Equities,
+    Fund = ETF,
+    Bond = Bonds,
+    Bitcoin = 120,
 }

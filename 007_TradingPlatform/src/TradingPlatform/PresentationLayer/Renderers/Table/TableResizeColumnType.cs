@@ -13,5 +13,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// Сетка.
         /// </summary>
         Grid
+        ,
+        /// <summary>Header and grid (the details panels' name).</summary>
+        AllColumns
+        ,
+        /// <summary>Every column's border (the symbol details panel's name).</summary>
+        PerAll = AllColumns
     }
 }
