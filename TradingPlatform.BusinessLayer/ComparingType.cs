@@ -39,4 +39,7 @@ public enum ComparingType
     StringType = String,
     Date = 103,
     Datetime = 104,
+    // the kinds of account fields the account overview panel tells apart (an amount of money, a count)
+    Currency = 105,
+    Count = 106,
 }

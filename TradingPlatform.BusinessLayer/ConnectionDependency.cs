@@ -23,6 +23,8 @@ public enum ConnectionDependencyBehavior
     IfAtLeastOneConnectionEstablished = Total,
     /// <summary>Depends on the listed connections, any of them (the synthetics screen: its synthetics' legs).</summary>
     AnyConnection = NonNull,
+    /// <summary>Needs any one connection established (the account overview panel).</summary>
+    RequireAtLeastOneConnected = Total,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -8,6 +8,11 @@ public enum DateTimeRangeType
     Backwards = Backward,
     Previous = Backward,
     Current,
+    // the trades panel's names: a fixed range; the calendar period holding now (its start relative to now: "Today",
+    // "This Month"); a period back from now (its end is now: "Last 7 Days")
+    AbsolutePeriod = Custom,
+    RelativeStart = Current,
+    RelativeEnd = Backward,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

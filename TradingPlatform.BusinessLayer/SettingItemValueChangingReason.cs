@@ -14,4 +14,6 @@ public enum SettingItemValueChangingReason
     ControlValue = UserInput,
     /// <summary>Read back from storage (the value a setting has until something else changes it).</summary>
     Deserialization = Populating,
+    /// <summary>The panel's factory default (not a value the user saved).</summary>
+    Default = 100,
 }

@@ -3,7 +3,7 @@ namespace TradingPlatform.BusinessLayer;
 public partial class SettingsHolder
 {
     /// <summary>A copy of the top-level settings held, by name (the first of a name).</summary>
-    public static explicit operator Dictionary<string, SettingItem>(SettingsHolder holder)
+    public static implicit operator Dictionary<string, SettingItem>(SettingsHolder holder)
     {
         var dictionary = new Dictionary<string, SettingItem>();
         foreach (var setting in holder.settings)

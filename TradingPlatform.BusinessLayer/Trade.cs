@@ -36,6 +36,7 @@ public partial class Trade
         this.GrossPnl = message.GrossPnl;
         this.Fee = message.Fee;
         this.Comment = message.Comment;
+        this.NetPnl = message.NetPnl;
     }
 
     /// <summary>The message this trade is made of, to send elsewhere.</summary>
@@ -53,6 +54,7 @@ public partial class Trade
         DateTime = this.DateTime,
         GrossPnl = this.GrossPnl,
         Fee = this.Fee,
-        Comment = this.Comment
+        Comment = this.Comment,
+        NetPnl = this.netPnl
     };
 }

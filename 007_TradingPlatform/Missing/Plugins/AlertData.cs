@@ -7,7 +7,7 @@ namespace TradingPlatform.PresentationLayer.Plugins;
 /// A row alert of a table panel: its name, whether it is on, the filter it applies, the actions it runs, how often it
 /// repeats them and when it expires. It is saved as XML with the panel.
 /// </summary>
-public class AlertData : ITableCustomActionContext, IXElementSerialization
+public partial class AlertData : ITableCustomActionContext, IXElementSerialization
 {
     public string ID { get; set; } = Guid.NewGuid().ToString();
     public string Name { get; set; }

@@ -3,6 +3,7 @@ namespace AccountOverviewPanel
     using System.Collections.Generic;
     using System.Linq;
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers.Table;
 
@@ -105,7 +106,7 @@ namespace AccountOverviewPanel
                 {
                     ComparingType.Currency => TableComparingType.Currency,
                     ComparingType.Numeric => TableComparingType.Numeric,
-                    ComparingType.Percentage => TableComparingType.Percentage,
+                    // ComparingType.Percentage is the core's Double (Numeric): the arm above holds it
                     ComparingType.Count => TableComparingType.Count,
                     ComparingType.String => TableComparingType.Lexicographically,
                     _ => TableComparingType.Lexicographically

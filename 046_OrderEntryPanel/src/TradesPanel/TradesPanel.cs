@@ -556,7 +556,7 @@ namespace TradesPanel
             return new Dictionary<string, DateTimeRange>
             {
                 ["Today"] = new DateTimeRange(Period.DAY1, DateTimeRangeType.RelativeStart),
-                ["Yesterday"] = new DateTimeRange(Period.DAY1, period: Period.DAY1, type: DateTimeRangeType.RelativeStart),
+                ["Yesterday"] = new DateTimeRange(Period.DAY1, Period.DAY1, type: DateTimeRangeType.RelativeStart),
                 ["Last 7 Days"] = new DateTimeRange(Period.WEEK1, DateTimeRangeType.RelativeEnd),
                 ["This Month"] = new DateTimeRange(Period.MONTH1, DateTimeRangeType.RelativeStart),
                 ["Last Month"] = new DateTimeRange(Period.MONTH1, DateTimeRangeType.RelativeEnd),
@@ -665,14 +665,10 @@ namespace TradesPanel
 
                                         if (isFinished)
                                         {
-                                            Interlocked.Increment(ref finishedCounter);
                                             // Only the callback that sees the counter reach the
                                             // connection count does the final regroup, resort and
                                             // redraw; every other finished callback skips it.
-                                            // Compare the value Interlocked.Increment returns,
-                                            // because finishedCounter can be read after another
-                                            // thread has already incremented it again.
-                                            if (finishedCounter == connections.Length)
+                                            if (Interlocked.Increment(ref finishedCounter) == connections.Length)
                                             {
                                                 this.table.Regroup();
                                                 this.table.SuspendDrawing = false;

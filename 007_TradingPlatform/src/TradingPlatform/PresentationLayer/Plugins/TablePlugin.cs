@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     /// Base for panels built around a Table; it also serves cell snapshots as a live spreadsheet
     /// data provider, registered with the connection manager under this plugin's ID.
     /// </summary>
-    public abstract class TablePlugin : Plugin, ITablePlugin, IRTDTableDataProvider
+    public abstract partial class TablePlugin : Plugin, ITablePlugin, IRTDTableDataProvider
     {
         protected Table table = null!;
 

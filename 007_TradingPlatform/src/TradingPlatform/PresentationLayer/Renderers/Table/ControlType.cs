@@ -38,5 +38,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         GradientRendererLink = Link,
         /// <summary>A numeric spinner (the symbol details panel's name).</summary>
         NumericSpinner
+        ,
+        /// <summary>An editable text (the account overview panel's custom name).</summary>
+        TextBox
     }
 }

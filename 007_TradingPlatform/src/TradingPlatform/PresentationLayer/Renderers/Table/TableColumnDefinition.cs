@@ -1,6 +1,6 @@
 namespace TradingPlatform.PresentationLayer.Renderers.Table
 {
-    public class TableColumnDefinition
+    public partial class TableColumnDefinition
     {
         public string HeaderKey;
         public TableComparingType ColumnType;

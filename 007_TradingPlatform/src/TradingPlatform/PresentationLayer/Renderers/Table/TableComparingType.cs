@@ -38,6 +38,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         // the names 046's reports panel uses
         StringType = String,
         Date = DateTime,
-        Datetime = DateTime
+        Datetime = DateTime,
+        // the names the account overview and trades panels use
+        Decimal = Double,
+        Integer = Int,
+        Currency = Double,
+        Percentage = Double,
+        Count = Int,
+        Lexicographically = String
     }
 }
