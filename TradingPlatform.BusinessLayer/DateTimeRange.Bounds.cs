@@ -7,7 +7,8 @@ public enum DateTimeRangeType
     Custom,
     Backwards = Backward,
     Previous = Backward,
-    Current,
+    // its own value: after the aliases above it would count on from Backward and be Custom
+    Current = 2,
     // the trades panel's names: a fixed range; the calendar period holding now (its start relative to now: "Today",
     // "This Month"); a period back from now (its end is now: "Last 7 Days")
     AbsolutePeriod = Custom,
