@@ -16,4 +16,6 @@ public enum AvailableDerivatives
     /// <summary>The vendor lists the derivatives itself (044).</summary>
     Custom = 4,
     Strikes = Present,
+    // names 035's QUAREVIA vendor uses
+    Alone = Present,
 }

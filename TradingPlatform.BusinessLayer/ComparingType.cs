@@ -39,4 +39,10 @@ public enum ComparingType
     StringType = String,
     Date = 103,
     Datetime = 104,
+    // names 035's QUAREVIA vendor uses
+    IntType = Integer,
+    DoubleType = Double,
+    DateTimeType = DateTime,
+    INT = Integer,
+    Comparable = Double,
 }

@@ -30,4 +30,6 @@ public enum FutureContractType
     NotDefined = 601,
     /// <summary>A weekly contract, which may trade under its own symbol id (011's MelviRio).</summary>
     WeekFuture = 602,
+    // names 035's QUAREVIA vendor uses
+    Active = Definite,
 }

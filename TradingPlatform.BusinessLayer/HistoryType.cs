@@ -21,4 +21,6 @@ public enum HistoryType
     /// <summary>Bars and ticks of trades both (a symbol whose history is both).</summary>
     Both = 101,
     DOM_Quotes = BidAsk, // the CSV import's name for quotes history
+    // names 035's QUAREVIA vendor uses
+    Quote = BidAsk,
 }

@@ -51,6 +51,8 @@ public partial class Order
         this.PositionId = message.PositionId;
         this.Comment = message.Comment;
         this.GroupId = message.GroupId;
+        this.TakeProfitItems = message.TakeProfitItems ?? new List<SlTpHolder>();
+        this.StopLossItems = message.StopLossItems ?? new List<SlTpHolder>();
         this.Updated?.Invoke(this);
     }
 

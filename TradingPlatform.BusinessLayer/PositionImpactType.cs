@@ -13,4 +13,9 @@ public enum PositionImpactType
     ClosePosition = Close,
     /// <summary>The close of a whole position at a given price (what closing it now would cost).</summary>
     CloseTill = Close,
+    // names 035's QUAREVIA vendor uses
+    OpeningInstruction = Open,
+    ClosingInstruction = Close,
+    Unknown = 100,
+    Possible = 101,
 }

@@ -17,4 +17,6 @@ public enum RequestType
     GetNews,
     GetNewsArticleContent,
     SubscribeNews,
+    // the name 035's QUAREVIA order types use
+    NewOrder = PlaceOrder,
 }

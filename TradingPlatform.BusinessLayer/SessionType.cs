@@ -13,4 +13,7 @@ public enum SessionType
     FullSession = Main,
     Day = Main,
     Regular = Main,
+    // names 035's QUAREVIA vendor uses
+    RegularMarket = Main,
+    AfterMarket = PostMarket,
 }

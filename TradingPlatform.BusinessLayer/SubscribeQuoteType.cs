@@ -20,4 +20,6 @@ public enum SubscribeQuoteType
     Terminal = Quote,
     DOM = Level2,
     AllLast = Last,
+    // names 035's QUAREVIA vendor uses
+    COB = Quote,
 }

@@ -36,4 +36,6 @@ public enum SymbolQuotingType
     QuotingByVariableTicks = TickCost,
     /// <summary>Quoting by tick size and tick cost (the details panels' name).</summary>
     TickSize = TickCost,
+    // names 035's QUAREVIA vendor uses
+    PerTick = TickCost,
 }

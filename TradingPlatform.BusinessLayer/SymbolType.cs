@@ -41,4 +41,7 @@ public enum SymbolType
     Fund = ETF,
     Bond = Bonds,
     Bitcoin = 120,
+    // names 035's QUAREVIA vendor uses
+    Warrant = Warrants,
+    Null = Unknown,
 }

@@ -20,4 +20,7 @@ public enum SymbolVolumeType
     Simple = Volume,
     /// <summary>Volumes in whole units (035's Oanda name).</summary>
     Shares = Integer,
+    // names 035's QUAREVIA vendor uses
+    Lot = Volume,
+    Currency = 4,
 }

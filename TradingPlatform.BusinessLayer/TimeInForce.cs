@@ -34,4 +34,6 @@ public enum TimeInForce
     UnknownTimeInForce = Default,
     /// <summary>Until the market crosses the order (never offered by the one-click panels).</summary>
     GoodTillCrossing = 104,
+    // names 035's QUAREVIA vendor uses
+    MOC = At_Close,
 }

@@ -25,4 +25,6 @@ public enum VisibilityMode
     Never = Hidden, // the chart tools' settings that are never shown
     HiddenByDefault = Hidden,
     Internal = HiddenInGUI, // kept in settings, not shown
+    // the name 035's QUAREVIA vendor gives its one-time password setting (asked for at sign-in, not shown)
+    ExternalLimited = HiddenInGUI,
 }

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer.Integration;
 /// One pending request of a vendor: the vendor keeps it under its request id, the reply handler sets isFinish when the
 /// answer is complete, and the requester blocks in WaitForResponse until then, the timeout or cancellation.
 /// </summary>
-public class ResponseWaiterBase
+public partial class ResponseWaiterBase
 {
     private readonly ManualResetEventSlim finished = new(false);
     private volatile bool finish;

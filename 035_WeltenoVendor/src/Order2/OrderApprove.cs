@@ -1,6 +1,7 @@
 using ProtoBuf;
 using System.Collections.Generic;
 using Quarevia;
+using Decimal = Quarevia.Decimal;
 
 namespace Order2
 {

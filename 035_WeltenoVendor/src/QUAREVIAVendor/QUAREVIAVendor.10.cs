@@ -5,16 +5,11 @@ namespace QUAREVIAVendor
 	using System.Collections.Generic;
 	using System.Linq;
 	using System.Threading;
-	using BusinessLayerHelperClasses;
-	using Communication;
-	using Communication.Data;
-	using Communication.Data.Metadata;
-	using Communication.Data.Order;
-	using Communication.Data.TradeRouting;
-	using Communication.Data.Utils;
-	using Communication.UserMessages;
-	using Communication.UserMessages.Data;
-	using ScreenerDataModelsLibrary.Instrument;
+	using Metadata2;
+	using TradingPlatform.BusinessLayer;
+	using Order = Order2.Order;
+	using Order2;
+	using TradeRouting2;
 	using SettingItemDouble = TradingPlatform.BusinessLayer.SettingItemDouble;
 	using Vendor = TradingPlatform.BusinessLayer.Integration.Vendor;
 	using MessageTrade = TradingPlatform.BusinessLayer.Integration.MessageTrade;
@@ -524,7 +519,6 @@ namespace QUAREVIAVendor
 				TradingPlatform.BusinessLayer.TimeInForce.FOK => ((uint)Order.Duration.DurationFok),
 				TradingPlatform.BusinessLayer.TimeInForce.GTC => ((uint)Order.Duration.DurationGtc),
 				TradingPlatform.BusinessLayer.TimeInForce.GTD => ((uint)Order.Duration.DurationGtd),
-				TradingPlatform.BusinessLayer.TimeInForce.GTT => ((uint)Order.Duration.DurationGtt),
 				TradingPlatform.BusinessLayer.TimeInForce.IOC => ((uint)Order.Duration.DurationFak),
 				TradingPlatform.BusinessLayer.TimeInForce.MOC => ((uint)Order.Duration.DurationAtc),
 				_ => 0,

@@ -131,7 +131,7 @@ namespace QUAREVIAVendor
             messageOpenOrder.FilledQuantity = QUAREVIATypeConvertors.ToDouble(orderStatus.FillQty);
             messageOpenOrder.Status = status;
             messageOpenOrder.OriginalStatus = originalStatus.ToString();
-            messageOpenOrder.OrderTypeId = this.GetOrderType(orderStatus.Order.order_type);
+            messageOpenOrder.OrderTypeId = GetOrderType(orderStatus.Order.order_type);
             messageOpenOrder.TimeInForce = GetTimeInForce(orderStatus.Order.duration);
             // Side value 1 means Buy. Any other value is treated as Sell, here and in trade
             // records.
@@ -243,7 +243,7 @@ namespace QUAREVIAVendor
                                     // 0.25 = 2 ticks.
                                     foreach (var order in cache.Brackets.Values)
                                     {
-                                        switch (this.GetOrderType(order.Order.order_type))
+                                        switch (GetOrderType(order.Order.order_type))
                                         {
                                             case "Limit":
                                                 messageOpenOrder.TakeProfitItems.Add(SlTpHolder.CreateTP(((messageOpenOrder.Side == Side.Buy) ? 1 : -1) * (order.Order.ScaledLimitPrice * contractMetadata.CorrectPriceScale - mainLimitPrice) / contractMetadata.TickSize, PriceMeasurement.Offset, QUAREVIATypeConvertors.ToDouble(order.RemainingQty)));
@@ -424,7 +424,7 @@ namespace QUAREVIAVendor
                         OrderId = orderStatus.ChainOrderId,
                         DateTime = trade.TradeUtcTimestamp.HasValue ? trade.TradeUtcTimestamp.Value : Core.Instance.TimeUtils.DateTimeUtcNow,
                         Side = orderStatus.Order.side == 1 ? Side.Buy : Side.Sell,
-                        OrderTypeId = this.GetOrderType(order.order_type),
+                        OrderTypeId = GetOrderType(order.order_type),
                         Quantity = QUAREVIATypeConvertors.ToDouble(trade.Qty),
                         Price = trade.ScaledPrice * contractMetadata.CorrectPriceScale,
                         PositionImpactType = positionImpactType

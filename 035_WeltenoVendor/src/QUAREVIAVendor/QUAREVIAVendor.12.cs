@@ -12,14 +12,7 @@ using TradeRouting2;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using WebAPI2;
-using Alert = TradingPlatform.BusinessLayer.Integration.Alert;
-using ApprovalManagement = TradeRouting2.ApprovalManagement;
-using BalanceAlert = TradingPlatform.BusinessLayer.Integration.BalanceAlert;
-using Order = WebAPI2.Order;
-using OrderAlert = TradingPlatform.BusinessLayer.Integration.OrderAlert;
 using OrderStatus = TradingPlatform.BusinessLayer.OrderStatus;
-using PositionAlert = TradingPlatform.BusinessLayer.Integration.PositionAlert;
-using Strategy = WebAPI2.Strategy;
 
 
 namespace QUAREVIAVendor
@@ -369,8 +362,8 @@ namespace QUAREVIAVendor
                     Name = "Executions",
                     Parameters = new List<SettingItem>
                     {
-                        new SettingItemDateTime(nameof(Strings.From), default, groupOrder: 0) { Format = DatePickerFormat.Date},
-                        new SettingItemDateTime(nameof(Strings.To), default, groupOrder: 0) { Format = DatePickerFormat.Date},
+                        new SettingItemDateTime(nameof(Strings.From), default, 0) { Format = DatePickerFormat.Date},
+                        new SettingItemDateTime(nameof(Strings.To), default, 0) { Format = DatePickerFormat.Date},
                     }
                 },
             };

@@ -4,14 +4,11 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading;
-using CommandLine;
-using ConsoleStartupOptions;
 using Duende.IdentityModel.OidcClient;
 using ProtoBuf.Meta;
 using SuperSocket.ClientEngine;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
-using TradingPlatform.BusinessLayer.Integration.CsvConverter;
 using TradingPlatform.BusinessLayer.Utils;
 using Metadata2;
 using MarketData2;
@@ -19,14 +16,9 @@ using Order2;
 using UserSession2;
 using WebAPI2;
 using WebSocket4Net;
-using Account2;
-using Alert2;
-using Common2;
-using CoreAnalytics2;
 using Historical2;
-using Price2;
-using Reference2;
 using TradeRouting2;
+using OrderStatus = Order2.OrderStatus;
 
 namespace QUAREVIAVendor
 {

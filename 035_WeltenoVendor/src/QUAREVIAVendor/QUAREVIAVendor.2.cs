@@ -9,7 +9,6 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Settings.OTP;
 using UserSession2;
-using UsersAudit;
 using WebAPI2;
 using WebSocket4Net;
 

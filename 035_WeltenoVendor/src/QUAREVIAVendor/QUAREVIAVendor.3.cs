@@ -1,4 +1,3 @@
-using QUAREVIAVendor.Extensions;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -11,11 +10,8 @@ using System.Net.Http.Json;
 using System.Net.WebSockets;
 using System.Threading;
 using TradingAccount2;
-using TradingEmulator;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Configurator;
 using TradingPlatform.BusinessLayer.Integration;
-using TradingPlatform.BusinessLayer.SymbolServices;
 using TradingPlatform.BusinessLayer.Utils;
 using WebAPI2;
 

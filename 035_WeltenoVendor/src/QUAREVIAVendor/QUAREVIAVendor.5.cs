@@ -8,7 +8,6 @@ namespace QUAREVIAVendor
 
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.BusinessLayer.Integration;
-	using ConnectionState = TradingPlatform.BusinessLayer.Integration.ConnectionState;
 	using System.Collections.Concurrent;
 	using System.Text.RegularExpressions;
 

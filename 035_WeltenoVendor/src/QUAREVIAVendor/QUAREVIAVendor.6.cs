@@ -1,5 +1,12 @@
 namespace QUAREVIAVendor
 {
+	using MarketData2;
+	using TradingPlatform.BusinessLayer;
+	using TradingPlatform.BusinessLayer.Integration;
+	using TradingPlatform.BusinessLayer.Utils.Storage.InMemory;
+	using TradingSession2;
+	using WebAPI2;
+	using DayOfWeek = System.DayOfWeek;
 	/// <summary>
 	/// QUAREVIAVendor class.
 	/// </summary>
@@ -20,8 +27,8 @@ namespace QUAREVIAVendor
 					};
 
 				ClientMsg message = new();
-				message.InformationRequests.Add(value: sessionRequest);
-				SendMessage(message: message);
+				message.InformationRequests.Add(sessionRequest);
+				SendMessage(message);
 
 				// Gives up silently after three seconds; the waiter stays in requestsCache and
 				// nothing is cached for this session id.
@@ -123,7 +130,7 @@ namespace QUAREVIAVendor
 					}
 					catch (Exception e)
 					{
-						Core.Instance.Loggers.Log(message: e);
+						Core.Instance.Loggers.Log(e);
 					}
 
 					sessionsByDay.Add(item: new Session(name: si.Name, startTime: day.OpenOffset.GetSessionTimeFromOffset(),
@@ -223,7 +230,7 @@ namespace QUAREVIAVendor
 					if (!this.lastStorages.ContainsKey(key: parameters.SymbolId))
 					{
                         _ = this.lastStorages.TryAdd(key: parameters.SymbolId,
-                            value: new QuotesInMemoryStorage<Last>(timeOfStoring: TimeSpan.FromMinutes(value: 1)));
+                            value: new QuotesInMemoryStorage<Last>(TimeSpan.FromMinutes(value: 1)));
                     }
 
                     // A quote or depth subscription already delivers trades, so a trades-only
@@ -247,7 +254,7 @@ namespace QUAREVIAVendor
             if (level != MarketDataSubscription.Level.LevelNone)
             {
                 var message = new ClientMsg();
-                message.MarketDataSubscriptions.Add(value: new MarketDataSubscription
+                message.MarketDataSubscriptions.Add(new MarketDataSubscription
 					{
 					RequestId = (uint)Interlocked.Increment(location: ref requestId),
 					ContractId = contract.ContractId,
@@ -258,7 +265,7 @@ namespace QUAREVIAVendor
                 // Pauses before sending, which blocks the calling thread for half a second on
                 // every new subscription.
                 Thread.Sleep(millisecondsTimeout: 500);
-                this.SendMessage(message: message);
+                this.SendMessage(message);
 			}
 			if (serverSideCalculatedGreeks && forSubs != null)
 			{
@@ -267,7 +274,7 @@ namespace QUAREVIAVendor
 				// The request id is stored by maturity so the same id can be used to cancel the
 				// greeks stream on unsubscribe.
 				this.optionsSubscribeRequestIdsBySymbolId[key: forSubs] = req;
-				messageGreaks.OptionCalculationRequests.Add(value: new OptionCalculationRequest
+				messageGreaks.OptionCalculationRequests.Add(new OptionCalculationRequest
 				{
 					RequestId = req,
 					request_type = (uint)2,
@@ -275,7 +282,7 @@ namespace QUAREVIAVendor
 						{ OptionMaturityId = forSubs }
 				});
 				Thread.Sleep(millisecondsTimeout: 700);
-				this.SendMessage(message: messageGreaks);
+				this.SendMessage(messageGreaks);
 			}
 		}
 
@@ -344,7 +351,7 @@ namespace QUAREVIAVendor
 				level = MarketDataSubscription.Level.LevelNone;
 
             var message = new ClientMsg();
-			message.MarketDataSubscriptions.Add(value: new MarketDataSubscription
+			message.MarketDataSubscriptions.Add(new MarketDataSubscription
 			{
 				RequestId = (uint)Interlocked.Increment(location: ref requestId),
 				ContractId = contract.ContractId,
@@ -353,7 +360,7 @@ namespace QUAREVIAVendor
 				IncludeTradeAttributes = true
 			});
 
-			this.SendMessage(message: message);
+			this.SendMessage(message);
 			if (forSubGreek != null)
 			{
 				// Greeks are cancelled only when their request id is still known; without it the
@@ -362,7 +369,7 @@ namespace QUAREVIAVendor
 					return;
 
 				message = new ClientMsg();
-				message.OptionCalculationRequests.Add(value: new OptionCalculationRequest
+				message.OptionCalculationRequests.Add(new OptionCalculationRequest
 				{
 					RequestId = req,
 					request_type = (uint)3,
@@ -370,7 +377,7 @@ namespace QUAREVIAVendor
 						{ OptionMaturityId = forSubGreek }
 				});
 
-				this.SendMessage(message: message);
+				this.SendMessage(message);
 			}
 			if (this.existedLevel2ItemsIdsByPrice.ContainsKey(key: parameters.SymbolId))
 				this.existedLevel2ItemsIdsByPrice.Remove(key: parameters.SymbolId);
@@ -392,16 +399,16 @@ namespace QUAREVIAVendor
 				case MarketDataSubscriptionStatus.StatusCode.StatusCodeInvalidParams:
 					{
 						// These statuses are only logged; the user is not notified.
-						Core.Instance.Loggers.Log(message: $"Market data subscription failed: {status.Details.text} ({status.status_code})", level: LoggingLevel.Error, languageKey: null);
+						Core.Instance.Loggers.Log(message: $"Market data subscription failed: {status.Details.text} ({status.status_code})", level: LoggingLevel.Error);
 						break;
 					}
 
 				case MarketDataSubscriptionStatus.StatusCode.StatusCodeAccessDenied:
 					{
-						Core.Instance.Loggers.Log(message: $"Market data subscription failed: {status.Details.text} ({status.status_code})", level: LoggingLevel.Error, languageKey: null);
+						Core.Instance.Loggers.Log(message: $"Market data subscription failed: {status.Details.text} ({status.status_code})", level: LoggingLevel.Error);
 						// Access denied is also shown to the user as a refused deal ticket
 						// carrying the server's reason text.
-						PushMessage(message: MessageDealTicket.CreateRefuseDealTicket(reason: status.Details.text));
+						PushMessage(message: MessageDealTicket.CreateRefuseDealTicket(status.Details.text));
 						break;
 					}
 			}

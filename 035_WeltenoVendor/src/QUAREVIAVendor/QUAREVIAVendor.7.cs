@@ -10,20 +10,14 @@ using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.Storage.InMemory;
 using TradingPlatform.BusinessLayer.Utils.Storage;
-using TradingPlatform.BusinessLayer.Utils.Timers;
-using QUAREVIA.Proto;
 using System.Runtime.CompilerServices;
 using static MarketData2.OptionCalculationReport;
 using static MarketData2.Quote;
-using TradingPlatform.BusinessLayer.Common;
-using TradingPlatform.BusinessLayer.Info;
 using static Metadata2.ContractMetadata;
 using System.Text.Json;
 using System.Dynamic;
 using Google.Protobuf;
-using TradingPlatform.BusinessLayer.Utils.Console;
 using System.Xml.Linq;
-using QUAREVIAVendor.Views;
 
 namespace QUAREVIAVendor
 {
@@ -459,7 +453,9 @@ namespace QUAREVIAVendor
             //Сам же EndTime корректно добавляется при обычной инициализации по количеству баров.
             //Данное поведение не меняем, так как оно может быть ожидаемым/корректным при запросах конкретного периода с диапазоном NtoN.
             //Очень хрупкая реализация.
-            result.BarTimeCorrectionHandler = barPeriod => barPeriod == Period.MIN1 ? new TimeSpan(0, 1, 0) : new TimeSpan(0, 0, 0);
+            // Left out: a per-period offset (1 minute for 1-minute bars); this program's BarTimeCorrectionHandler takes
+            // (symbol, bar time, out corrected time) and is not told the bar period.
+            // result.BarTimeCorrectionHandler = barPeriod => barPeriod == Period.MIN1 ? new TimeSpan(0, 1, 0) : new TimeSpan(0, 0, 0);
 
             return result;
         }

@@ -9,25 +9,20 @@ using System.Threading;
 using System.Web;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
-using TradingPlatform.BusinessLayer.Integration.Configuration;
 using TradingPlatform.BusinessLayer.Utils;
-using TradingPlatform.BusinessLayer.Utils.Serialization;
 using TradingPlatform.BusinessLayer.Utils.Storage.InMemory;
-using QUAREVIAVendor.Metadata;
-using QUAREVIAVendor.Commissions;
 using Duende.IdentityModel;
 using Duende.IdentityModel.OidcClient;
 using Duende.IdentityModel.OidcClient.Results;
 using MarketData2;
+using Quote = MarketData2.Quote;
+using OrderStatus = Order2.OrderStatus;
 using Metadata2;
-using Contract = Metadata2.Contract;
-using Security = Metadata2.Security;
 using Historical2;
 using Order2;
 using TradeRouting2;
 using WebAPI2;
 using static System.Runtime.CompilerServices.RuntimeHelpers;
-using Trade = MarketData2.Trade;
 
 namespace QUAREVIAVendor
 {

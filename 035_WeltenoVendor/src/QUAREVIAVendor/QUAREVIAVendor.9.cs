@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Linq.Expressions;
 using System.Threading;
-using TradingEmulator.Emulator;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using System.Net.WebSockets;
@@ -23,27 +22,8 @@ namespace QUAREVIAVendor
     /// Waiters are keyed two ways: by numeric request id and by client order id, so a reply can be
     /// matched by either.
     /// </summary>
-    public sealed class QUAREVIAVendor : Vendor
+    public sealed partial class QUAREVIAVendor : Vendor
     {
-        private int requestId;
-        private readonly ConcurrentDictionary<long, ResponseWaiterBase> requestsCache = new();
-        private readonly ConcurrentDictionary<string, ResponseWaiter<string>> placeOrderRequestsCache = new();
-        private readonly ConcurrentDictionary<string, ContractMetadata> contractsMetadataCache = new();
-        private readonly ConcurrentDictionary<uint, ContractMetadata> contractsMetadataCacheByContractId = new();
-        private readonly ConcurrentDictionary<string, ConcurrentDictionary<int, PositionInfo>> positionInfoCache = new();
-        private readonly ConcurrentDictionary<string, OrderIdsInfo> orderClientIdsCache = new();
-        private readonly ConcurrentDictionary<string, BracketsCacheItem> bracketsCache = new();
-        /// <summary>
-        /// Plain dictionaries, not concurrent ones. Every access to the trade cache is inside
-        /// lock(tradeMessagesCacheBySymbol), so any new access must take the same lock.
-        /// </summary>
-        private readonly Dictionary<string, List<MessageTrade>> tradeMessagesCacheBySymbol = new();
-        /// <summary>
-        /// Keys already pushed to the client, as symbol id plus trade id. Nothing here ever removes
-        /// an entry, so the set grows for the life of the vendor.
-        /// </summary>
-        private readonly Dictionary<string, bool> tradesSentToClient = new();
-
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
         {
             // Contract metadata only arrives with order or position status updates, so a symbol

@@ -1,4 +1,5 @@
 using QUAREVIAVendor;
+using QUAREVIAVendor.OrderTypes;
 using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;

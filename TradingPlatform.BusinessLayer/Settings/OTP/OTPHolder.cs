@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Settings.OTP;
 
 /// <summary>Carries a one-time password between a connection that asks for it and the dialog that reads it.</summary>
-public class OTPHolder
+public partial class OTPHolder
 {
     /// <summary>The password the user typed.</summary>
     public string OTPValue { get; set; }
