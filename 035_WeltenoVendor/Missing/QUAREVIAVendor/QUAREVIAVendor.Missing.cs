@@ -114,3 +114,19 @@ namespace QUAREVIAVendor
         }
     }
 }
+
+namespace QUAREVIAVendor
+{
+    public sealed partial class QUAREVIAVendor
+    {
+        /// <summary>The WebSocket address Connect opens; null: wss://(live or demo host):443 as Connect builds it
+        /// (a test points it at a server on 127.0.0.1).</summary>
+        internal static string WebSocketUrl;
+    }
+
+    internal sealed partial class SymbolSearchFtpFileWrapper
+    {
+        /// <summary>The symbol files' updates host; its mirrors are subdomains of it.</summary>
+        internal static string UpdatesHostUrl = "https://updates.mitano.example";
+    }
+}

@@ -143,7 +143,7 @@ namespace QUAREVIAVendor
                 Port = 443
             };
 
-            this.webSocketStream = new WebSocket(uriBuilder.Uri.ToString());
+            this.webSocketStream = new WebSocket(WebSocketUrl ?? uriBuilder.Uri.ToString());
             this.webSocketStream.Error += this.WebSocketStream_Error;
             this.webSocketStream.DataReceived += this.WebSocketStream_DataReceived;
             this.webSocketStream.Open();

@@ -26,6 +26,7 @@ namespace QUAREVIAVendor
         /// Last modification time
         /// </summary>
         [DataMember(Name = "mtime")]
+        [JsonPropertyName("mtime")]
         public DateTime ModificationTime { get; set; }
 
         /// <summary>

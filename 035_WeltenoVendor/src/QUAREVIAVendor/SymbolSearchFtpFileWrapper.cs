@@ -20,7 +20,7 @@ namespace QUAREVIAVendor
     /// Keeps the local cache of zipped symbol list files in sync with the update mirrors and loads
     /// every row into memory.
     /// </summary>
-    internal sealed class SymbolSearchFtpFileWrapper
+    internal sealed partial class SymbolSearchFtpFileWrapper
     {
         private const string FILE_PREFIX = "MDXME";
         public const string JAPAN_EXCHANGE_ID = "XJPX";
@@ -457,7 +457,7 @@ namespace QUAREVIAVendor
         private static IEnumerable<string> FindNearestHost()
         {
             // Mirrors are subdomains of the main updates host.
-            var updatesHost = new UriBuilder("https://updates.mitano.example");
+            var updatesHost = new UriBuilder(UpdatesHostUrl);
             var allHosts = new[]
             {
                 updatesHost.Host,
