@@ -135,4 +135,51 @@ public class QUAREVIAVendorTests : IClassFixture<QUAREVIAFixture>
         WaitFor<MessageCloseOrder>(messages, c => c.OrderId == limit.OrderId);
         vendor.Disconnect();
     }
+    [Fact]
+    public void OrderOfAnUnknownAccountIsRefusedWithTheServersText()
+    {
+        var (vendor, messages) = fixture.LoggedOn();
+        vendor.GetFutureContracts(new GetFutureContractsRequestParameters { Root = "F.US.CLE", ExchangeId = "XNYM" });
+        var account = QUAREVIAFixture.CoreObject<Account>(new MessageAccount { AccountId = "999", AccountName = "other" });
+
+        var result = vendor.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = QUAREVIAFixture.CoreObject<Symbol>(new MessageSymbol("F.US.CLEF26")), Account = account, Side = Side.Sell,
+            OrderTypeId = "Market", Quantity = 1, Price = double.NaN, TriggerPrice = double.NaN, TimeInForce = TimeInForce.Day,
+            AdditionalParameters = new List<SettingItem>(), CancellationToken = CancellationToken.None,
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Failure, result.Status);
+        Assert.Equal("Refuse", result.Message);
+        WaitFor<MessageDealTicket>(messages, t => t.Text == "Unknown account");
+        vendor.Disconnect();
+    }
+
+    [Fact]
+    public void SuspensionTimeIsSentAsTheOrdersSuspensionNotItsActivation()
+    {
+        // Mended: the suspension time was written into the order's activation time.
+        var (vendor, _) = fixture.LoggedOn();
+        vendor.GetFutureContracts(new GetFutureContractsRequestParameters { Root = "F.US.CLE", ExchangeId = "XNYM" });
+        var account = QUAREVIAFixture.CoreObject<Account>(vendor.GetAccounts(CancellationToken.None).Single());
+
+        var result = vendor.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = QUAREVIAFixture.CoreObject<Symbol>(new MessageSymbol("F.US.CLEF26")), Account = account, Side = Side.Buy,
+            OrderTypeId = "Limit", Quantity = 1, Price = 50, TriggerPrice = double.NaN, TimeInForce = TimeInForce.Day,
+            CancellationToken = CancellationToken.None,
+            AdditionalParameters = new List<SettingItem>
+            {
+                new SettingItemBoolean("Suspension time enable", true),
+                new SettingItemDateTime("Suspension time", new DateTime(2025, 1, 2, 15, 30, 0, DateTimeKind.Utc)),
+            },
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Success, result.Status);
+        var sent = fixture.Server.Received.SelectMany(m => m.OrderRequests).Last(r => r.NewOrder != null).NewOrder.Order;
+        Assert.Null(sent.ActivationUtcTimestamp);
+        Assert.Equal(new TimeSpan(15, 30, 0), sent.SuspensionUtcTimestamp?.TimeOfDay);
+        vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = result.OrderId });
+        vendor.Disconnect();
+    }
 }

@@ -123,6 +123,7 @@ namespace Order2
         [ProtoMember(13, DataFormat = DataFormat.WellKnown)] public DateTime? ActivationUtcTimestamp { get; set; }
         [ProtoMember(14)] public bool RemoveActivationTime { get; set; }
         [ProtoMember(15)] public bool RemoveSuspensionUtcTime { get; set; }
+        [ProtoMember(16, DataFormat = DataFormat.WellKnown)] public DateTime? SuspensionUtcTimestamp { get; set; }
     }
 
     /// <summary>

@@ -424,7 +424,7 @@ namespace QUAREVIAVendor
 				if (additionalParameters.GetItemByPath("Suspension time") is TradingPlatform.BusinessLayer.SettingItemDateTime suspensionTime)
 				{
 					DateTime time = (DateTime)suspensionTime.Value;
-					order.ActivationUtcTimestamp = DateTime.MinValue + time.TimeOfDay;
+					order.SuspensionUtcTimestamp = DateTime.MinValue + time.TimeOfDay;
 				}
 			}
 		}
@@ -473,7 +473,7 @@ namespace QUAREVIAVendor
 				if (additionalParameters.GetItemByPath("Suspension time") is TradingPlatform.BusinessLayer.SettingItemDateTime suspensionTime)
 				{
 					DateTime time = (DateTime)suspensionTime.Value;
-					order.ActivationUtcTimestamp = DateTime.MinValue + time.TimeOfDay;
+					order.SuspensionUtcTimestamp = DateTime.MinValue + time.TimeOfDay;
 				}
 			}
 			else
