@@ -182,4 +182,14 @@ public class QUAREVIAVendorTests : IClassFixture<QUAREVIAFixture>
         vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = result.OrderId });
         vendor.Disconnect();
     }
+    [Fact]
+    public void SymbolFileListingReadsTheModificationTime()
+    {
+        // Mended: the listing's "mtime" was named for DataContract only, so the JSON reader left the time unset and a
+        // changed file of the same size was never downloaded again.
+        var items = System.Text.Json.JsonSerializer.Deserialize<ServerFileInfoItem[]>(
+            "[{\"name\":\"MDXME_XCME.zip\",\"type\":\"file\",\"mtime\":\"2025-01-02T03:04:05Z\",\"size\":10}]",
+            new System.Text.Json.JsonSerializerOptions(System.Text.Json.JsonSerializerDefaults.Web));
+        Assert.Equal(new DateTime(2025, 1, 2, 3, 4, 5, DateTimeKind.Utc), items.Single().ModificationTime.ToUniversalTime());
+    }
 }
