@@ -42,4 +42,10 @@ public enum ComparingType
     // the kinds of account fields the account overview panel tells apart (an amount of money, a count)
     Currency = 105,
     Count = 106,
+    // names 035's QUAREVIA vendor uses
+    IntType = Integer,
+    DoubleType = Double,
+    DateTimeType = DateTime,
+    INT = Integer,
+    Comparable = Double,
 }

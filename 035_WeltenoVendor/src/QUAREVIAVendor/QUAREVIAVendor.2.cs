@@ -9,7 +9,6 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Settings.OTP;
 using UserSession2;
-using UsersAudit;
 using WebAPI2;
 using WebSocket4Net;
 
@@ -144,7 +143,7 @@ namespace QUAREVIAVendor
                 Port = 443
             };
 
-            this.webSocketStream = new WebSocket(uriBuilder.Uri.ToString());
+            this.webSocketStream = new WebSocket(WebSocketUrl ?? uriBuilder.Uri.ToString());
             this.webSocketStream.Error += this.WebSocketStream_Error;
             this.webSocketStream.DataReceived += this.WebSocketStream_DataReceived;
             this.webSocketStream.Open();
