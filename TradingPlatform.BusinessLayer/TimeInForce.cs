@@ -30,7 +30,8 @@ public enum TimeInForce
     ExtendedGoodTillCancelled = 103,
     ATO = At_Open,
     ATC = At_Close,
-    GTT = GTD,
+    /// <summary>Good till a time of day.</summary>
+    GTT = 105,
     UnknownTimeInForce = Default,
     /// <summary>Until the market crosses the order (never offered by the one-click panels).</summary>
     GoodTillCrossing = 104,

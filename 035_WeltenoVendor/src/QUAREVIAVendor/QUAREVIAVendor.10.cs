@@ -519,6 +519,7 @@ namespace QUAREVIAVendor
 				TradingPlatform.BusinessLayer.TimeInForce.FOK => ((uint)Order.Duration.DurationFok),
 				TradingPlatform.BusinessLayer.TimeInForce.GTC => ((uint)Order.Duration.DurationGtc),
 				TradingPlatform.BusinessLayer.TimeInForce.GTD => ((uint)Order.Duration.DurationGtd),
+				TradingPlatform.BusinessLayer.TimeInForce.GTT => ((uint)Order.Duration.DurationGtt),
 				TradingPlatform.BusinessLayer.TimeInForce.IOC => ((uint)Order.Duration.DurationFak),
 				TradingPlatform.BusinessLayer.TimeInForce.MOC => ((uint)Order.Duration.DurationAtc),
 				_ => 0,
