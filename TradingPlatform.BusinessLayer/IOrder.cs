@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>What every kind of order shows: a working order, a state of the order history, a local order.</summary>
-public interface IOrder : ITradingObject
+public partial interface IOrder : ITradingObject
 {
     string Id { get; }
 

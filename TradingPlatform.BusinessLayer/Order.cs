@@ -51,6 +51,7 @@ public partial class Order
         this.PositionId = message.PositionId;
         this.Comment = message.Comment;
         this.GroupId = message.GroupId;
+        this.ApplyDetails(message);
         this.Updated?.Invoke(this);
     }
 

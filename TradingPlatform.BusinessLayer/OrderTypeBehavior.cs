@@ -11,4 +11,5 @@ public enum OrderTypeBehavior
 
     /// <summary>The plain order of one-click panels (no price given): a market order.</summary>
     Regular = Market,
+    TrailingOrder = TrailingStop, // the positions panel's name (h/orders)
 }

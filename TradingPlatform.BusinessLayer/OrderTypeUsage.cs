@@ -12,4 +12,5 @@ public enum OrderTypeUsage
     TPnSL = Position,
     Trading = Order,
     CreateOrder = Order,
+    SLTP = Position, // the orders panel's name for order types that can close a position (h/orders)
 }

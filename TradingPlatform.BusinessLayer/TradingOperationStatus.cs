@@ -8,5 +8,7 @@ public enum TradingOperationStatus
     Allowed = Success,
     OK = Success, // the history exporter's name for an allowed rule check
     Succeeded = Success,
-    Allow = Success, // the symbol details panel's name
+    Allow = Success, // the symbol details panel's name,
+    Refused = NotAllowed, // the orders panel's names (h/orders)
+    Ok = Success,
 }

@@ -24,5 +24,6 @@ public enum VisibilityMode
     AlwaysVisible = Visible,
     Never = Hidden, // the chart tools' settings that are never shown
     HiddenByDefault = Hidden,
-    Internal = HiddenInGUI, // kept in settings, not shown
+    Internal = HiddenInGUI, // kept in settings, not shown,
+    NotVisibleInPluginSetting = HiddenInGUI, // the orders panel's name: kept in settings, not shown (h/orders)
 }

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer.LocalOrders;
 /// An order kept on the client (not sent to a server): a strategy's pending entry or bracket, shown with the working
 /// orders. Its changes (the program's or the user's) raise Updated, which the local orders registry passes on.
 /// </summary>
-public class LocalOrder : IOrder
+public partial class LocalOrder : IOrder
 {
     private double price = double.NaN;
     private double triggerPrice = double.NaN;

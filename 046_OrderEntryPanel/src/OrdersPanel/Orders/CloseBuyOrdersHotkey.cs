@@ -209,13 +209,13 @@ namespace OrdersPanel.Orders
                 var order = orders[0];
                 var cancelParameters = new CancelOrderRequestParameters
                 {
-                    Order = order
+                    Order = order as Order
                 };
 
                 // Quantity is shown in lots or units according to the symbol type's display
                 // setting, matching the rest of the UI.
-                var displayInLots = TradingPlatform.PresentationLayer.Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType);
-                return order.OrderType.GetCancelConfirmMessage(cancelParameters, new TradingPlatform.BusinessLayer.Utils.FormatSettings { DisplayQuantityInLots = displayInLots });
+                var displayInLots = TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType);
+                return order.OrderType.GetCancelConfirmMessage(cancelParameters, new TradingPlatform.BusinessLayer.FormatSettings { DisplayQuantityInLots = displayInLots });
             }
             return $"Are you sure want to cancel selected [{orders.Count}] orders?";
         }
@@ -237,9 +237,9 @@ namespace OrdersPanel.Orders
             // Request parameters are built from the order so the message shows its current values.
             var orderRequestParameters = new PlaceOrderRequestParameters(order);
 
-            var formatSettings = new TradingPlatform.BusinessLayer.Utils.FormatSettings
+            var formatSettings = new TradingPlatform.BusinessLayer.FormatSettings
             {
-                DisplayQuantityInLots = TradingPlatform.PresentationLayer.Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType)
+                DisplayQuantityInLots = TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType)
             };
 
             return "Are you sure want change to market " + order.OrderType.GetConfirmMessage(orderRequestParameters, formatSettings);

@@ -35,7 +35,7 @@ namespace OrdersPanel.Orders
                   {
                       var cancelParameters = new CancelOrderRequestParameters
                       {
-                          Order = order,
+                          Order = order as Order,
                           SendingSource = "Orders Panel Cancel selected order hotkey"
                       };
                       // Each order is cancelled on its own; one failing request does not stop the
@@ -72,7 +72,7 @@ namespace OrdersPanel.Orders
                  {
                      var cancelOrderRequestParameters = new CancelOrderRequestParameters
                      {
-                         Order = order,
+                         Order = order as Order,
                          SendingSource = "Orders Panel Cancel all orders hotkey"
                      };
                      _ = Core.Instance.CancelOrder(cancelOrderRequestParameters);

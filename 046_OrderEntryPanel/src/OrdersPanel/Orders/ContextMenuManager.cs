@@ -477,7 +477,7 @@ namespace OrdersPanel.Orders
                 if (selectedOrders.Length == 1)
                 {
                     var order = selectedOrders.Single();
-                    message = order.OrderType.GetCancelConfirmMessage(new CancelOrderRequestParameters { Order = order }, new FormatSettings { DisplayQuantityInLots = Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType) });
+                    message = order.OrderType.GetCancelConfirmMessage(new CancelOrderRequestParameters { Order = order as Order }, new FormatSettings { DisplayQuantityInLots = Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType) });
                 }
                 else
                     message = $"{loc._("Are you sure want to cancel selected orders")} [{selectedOrders.Length}]";

@@ -337,7 +337,7 @@ namespace OrdersPanel.Orders
                     // Uses the execution price and full quantity; NaN when the symbol is missing,
                     // so value never stays unset.
                     double orderValue = this.CurrentSymbol?.CalculateValue(order.Side, order.GetExecutionPrice(), order.TotalQuantity) ?? double.NaN;
-                    formattedValue = order.Symbol?.QuotingCurrency?.FormatPriceWithCurrency(orderValue, RequireSymbolUnit: showUnit);
+                    formattedValue = order.Symbol?.QuotingCurrency?.FormatPriceWithCurrency(orderValue, showUnit);
                     value = orderValue;
                     break;
                 case 28:

@@ -63,7 +63,7 @@ namespace OrdersPanel.Orders
             Core.Instance.Loggers.Log("Order Operation: Cancel selected orders");
 
             // Each order gets its own cancel request; an empty list sends nothing.
-            Task.Run(() => orders.ForEach(o => Core.Instance.CancelOrder(new CancelOrderRequestParameters() { Order = o, SendingSource = ORDERS_PANEL_SENDING_SOURCE })));
+            Task.Run(() => orders.ForEach(o => Core.Instance.CancelOrder(new CancelOrderRequestParameters() { Order = o as Order, SendingSource = ORDERS_PANEL_SENDING_SOURCE })));
         }
 
         public static void CancelSelectedOrders(Table table)

@@ -152,7 +152,7 @@ namespace OrdersPanel.Orders
                 table.AddItem(CreateTableItem(order));
         }
 
-        private void LocalOrdersOnUpdated(object sender, LocalOrders.LocalOrderEventArgs e)
+        private void LocalOrdersOnUpdated(object sender, TradingPlatform.BusinessLayer.LocalOrders.LocalOrderEventArgs e)
         {
             // A local order update that is not a removal is treated as an addition.
             if (e.Lifecycle == EntityLifecycle.Removed)

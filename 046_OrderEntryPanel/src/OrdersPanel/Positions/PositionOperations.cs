@@ -25,7 +25,7 @@ internal static class PositionOperations
       Application.Instance.SendCommand((ApplicationCommand) new ApplicationCommandOpenPlugin()
       {
         Name = "BreakevenParametersPlugin",
-        Marker = (pos as TradingObject)?.Id,
+        Marker = (pos as ITradingObject)?.Id,
         Parameters = new PluginParameters("CALLBACK", (object) (Action<int>) (offsetValue =>
         {
           // With a custom offset the breakeven is sent only when the parameters plugin calls back
@@ -130,7 +130,7 @@ internal static class PositionOperations
       return;
     Task.Factory.StartNew<TradingOperationResult>((Func<TradingOperationResult>) (() => Core.Instance.CancelOrder(new CancelOrderRequestParameters()
     {
-      Order = (IOrder) position.StopLoss,
+      Order = (Order) position.StopLoss,
       SendingSource = POSITIONS_PANEL_SENDING_SOURCE
     })));
   }
@@ -142,7 +142,7 @@ internal static class PositionOperations
       return;
     Task.Factory.StartNew<TradingOperationResult>((Func<TradingOperationResult>) (() => Core.Instance.CancelOrder(new CancelOrderRequestParameters()
     {
-      Order = (IOrder) position.TakeProfit,
+      Order = (Order) position.TakeProfit,
       SendingSource = POSITIONS_PANEL_SENDING_SOURCE
     })));
   }
@@ -228,7 +228,7 @@ internal static class PositionOperations
       {
         Core.Instance.CancelOrder(new CancelOrderRequestParameters()
         {
-          Order = (IOrder) order,
+          Order = (Order) order,
           SendingSource = POSITIONS_PANEL_SENDING_SOURCE
         });
       }

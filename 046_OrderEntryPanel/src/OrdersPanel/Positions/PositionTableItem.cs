@@ -12,7 +12,7 @@ namespace OrdersPanel.Positions
     /// Table row for one open or closed position. The row's cell values come from the Position held
     /// in DataObject.
     /// </summary>
-    public class PositionTableItem : TableItem
+    public partial class PositionTableItem : TableItem
     {
         /// <summary>
         /// These indexes point into columnsDefinition and the cases in GetCellValue. Keep all three
@@ -182,7 +182,7 @@ namespace OrdersPanel.Positions
         /// If a case leaves the text null, the raw value's ToString is used when formatted text is
         /// required.
         /// </summary>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object, string) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             var position = (Position)this.DataObject;
 

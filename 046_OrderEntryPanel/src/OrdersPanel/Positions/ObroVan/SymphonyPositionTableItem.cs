@@ -59,7 +59,7 @@ namespace OrdersPanel.Positions.ObroVan
         {
         }
 
-        public override (object Value, string DisplayText) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object, string) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             Position dataObject = (Position)DataObject;
             AdditionalInfoItem additionalInfo = null;

@@ -38,6 +38,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         // the names 046's reports panel uses
         StringType = String,
         Date = DateTime,
-        Datetime = DateTime
+        Datetime = DateTime,
+        // the positions panel's names (h/orders)
+        Alphabetical = String,
+        Numeral = Double,
     }
 }
