@@ -5,15 +5,12 @@ namespace TradingPlatform.BusinessLayer;
 /// <summary>
 /// What the orders and positions panels ask of the core: order types, working and local orders together, closing a
 /// position, and the positions closed in this session. A position that leaves its connection is kept as a
-/// ClosedPosition (from the first time closed positions are asked for or listened to); a closed position leaves the
-/// list when a position of the same id opens again on its connection.
+/// ClosedPosition, announced after the position's removal; a closed position leaves the list (announced before the
+/// new position) when a position of the same id opens again on its connection. The panels list both under one id.
 /// </summary>
 public sealed partial class Core
 {
     private readonly List<ClosedPosition> closedPositions = new();
-    private Action<Position> closedPositionAdded;
-    private Action<Position> closedPositionRemoved;
-    private int closedPositionsTracking;
 
     /// <summary>The order types of every connected connection.</summary>
     public OrderType[] OrderTypes => this.Connections.Connected.SelectMany(c => c.OrderTypes).ToArray();
@@ -34,31 +31,13 @@ public sealed partial class Core
     {
         get
         {
-            this.TrackClosedPositions();
             lock (this.closedPositions)
                 return this.closedPositions.ToArray();
         }
     }
 
-    public event Action<Position> ClosedPositionAdded
-    {
-        add { this.TrackClosedPositions(); this.closedPositionAdded += value; }
-        remove => this.closedPositionAdded -= value;
-    }
-
-    public event Action<Position> ClosedPositionRemoved
-    {
-        add { this.TrackClosedPositions(); this.closedPositionRemoved += value; }
-        remove => this.closedPositionRemoved -= value;
-    }
-
-    private void TrackClosedPositions()
-    {
-        if (Interlocked.Exchange(ref this.closedPositionsTracking, 1) == 1)
-            return;
-        this.PositionRemoved += this.OnPositionClosed;
-        this.PositionAdded += this.OnPositionReopened;
-    }
+    public event Action<Position> ClosedPositionAdded;
+    public event Action<Position> ClosedPositionRemoved;
 
     private void OnPositionClosed(Position position)
     {
@@ -67,11 +46,13 @@ public sealed partial class Core
         var closed = new ClosedPosition(position);
         lock (this.closedPositions)
             this.closedPositions.Add(closed);
-        this.closedPositionAdded?.Invoke(closed);
+        this.ClosedPositionAdded?.Invoke(closed);
     }
 
     private void OnPositionReopened(Position position)
     {
+        if (position == null || position is ClosedPosition)
+            return;
         ClosedPosition[] reopened;
         lock (this.closedPositions)
         {
@@ -79,6 +60,6 @@ public sealed partial class Core
             this.closedPositions.RemoveAll(c => c.UniqueId == position.UniqueId);
         }
         foreach (var closed in reopened)
-            this.closedPositionRemoved?.Invoke(closed);
+            this.ClosedPositionRemoved?.Invoke(closed);
     }
 }

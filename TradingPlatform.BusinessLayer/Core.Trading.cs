@@ -72,7 +72,15 @@ public sealed partial class Core
 
     internal void OnOrderAdded(Order order) => this.OrderAdded?.Invoke(order);
     internal void OnOrderRemoved(Order order) => this.OrderRemoved?.Invoke(order);
-    internal void OnPositionAdded(Position position) => this.PositionAdded?.Invoke(position);
-    internal void OnPositionRemoved(Position position) => this.PositionRemoved?.Invoke(position);
+    internal void OnPositionAdded(Position position)
+    {
+        this.OnPositionReopened(position);
+        this.PositionAdded?.Invoke(position);
+    }
+    internal void OnPositionRemoved(Position position)
+    {
+        this.PositionRemoved?.Invoke(position);
+        this.OnPositionClosed(position);
+    }
     internal void OnTradeAdded(Trade trade) => this.TradeAdded?.Invoke(trade);
 }
