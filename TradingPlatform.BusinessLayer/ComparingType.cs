@@ -39,4 +39,8 @@ public enum ComparingType
     StringType = String,
     Date = 103,
     Datetime = 104,
+    // the watchlist's indicator label kinds (h/orders): Default is told apart from String there
+    Default = 105,
+    BigInteger = Long,
+    DateAndTime = DateTime,
 }

@@ -143,7 +143,7 @@ public abstract partial class Indicator : ExecutionEntity
     #endregion
 
     /// <summary>Clears the indicator and calculates it again over its history.</summary>
-    protected void Refresh()
+    public void Refresh()
     {
         var history = this.HistoricalData;
         if (history == null)

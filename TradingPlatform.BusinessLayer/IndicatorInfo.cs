@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>An indicator class the registry found: its key, name, short name and the type to create.</summary>
-public class IndicatorInfo : ScriptInfo
+public partial class IndicatorInfo : ScriptInfo
 {
     public string ShortName { get; }
 

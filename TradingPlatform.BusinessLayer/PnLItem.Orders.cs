@@ -6,7 +6,7 @@ public partial class PnLItem
     public string FormatValue(bool showUnit = true)
         => this.Asset != null ? this.Asset.FormatPriceWithCurrency(this.Value, showUnit) : this.Value.ToString("0.########");
 
-    public string Format() => this.FormatValue(true);
+    public string Format(bool showUnit = true) => this.FormatValue(showUnit);
 
     /// <summary>The percent value ("1.25 %"), empty where there is none.</summary>
     public string FormatPercent() => double.IsNaN(this.ValuePercent) ? string.Empty : $"{this.ValuePercent:0.##} %";

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A choice of one item shown as radio buttons.</summary>
-public class SettingItemRadioLocalized : SettingItemSelectorLocalized
+public partial class SettingItemRadioLocalized : SettingItemSelectorLocalized
 {
     public SettingItemRadioLocalized()
     { }

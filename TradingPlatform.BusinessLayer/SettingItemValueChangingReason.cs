@@ -14,4 +14,5 @@ public enum SettingItemValueChangingReason
     ControlValue = UserInput,
     /// <summary>Read back from storage (the value a setting has until something else changes it).</summary>
     Deserialization = Populating,
+    Manually = UserInput, // the watchlist's name (h/orders)
 }

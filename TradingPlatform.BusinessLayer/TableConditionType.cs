@@ -35,4 +35,5 @@ public enum TableConditionType
     LessThan = Less,
     LessThanOrEqualTo = LessAndEqual,
     Contain = Contains,
+    IsEqual = Equal, // the watchlist's name (h/orders)
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A kind of trading operation a panel asks about (None: trading as such).</summary>
-public class TradingOperation
+public partial class TradingOperation
 {
     public string Name { get; }
 

@@ -6,7 +6,7 @@ namespace TradingPlatform.BusinessLayer.Utils;
 /// A queue processed in order on one worker thread. Items pushed before Start wait in the queue; Stop ends the worker
 /// (items still queued are dropped) and Start may run it again.
 /// </summary>
-public abstract class BufferedProcessor<T> : IDisposable
+public abstract partial class BufferedProcessor<T> : IDisposable
 {
     private readonly object locker = new();
     private BlockingCollection<T> queue = new();
@@ -19,7 +19,7 @@ public abstract class BufferedProcessor<T> : IDisposable
 
     public int Count => this.queue.Count;
 
-    public void Push(T item)
+    public virtual void Push(T item)
     {
         lock (this.locker)
             this.queue.Add(item);
@@ -35,9 +35,12 @@ public abstract class BufferedProcessor<T> : IDisposable
             this.cancellation = new CancellationTokenSource();
             var token = this.cancellation.Token;
             var currentQueue = this.queue;
-            this.worker = new Thread(() => this.Run(currentQueue, token)) { IsBackground = true, Name = this.GetType().Name };
             this.IsRunning = true;
-            this.worker.Start();
+            for (int i = 0; i < Math.Max(1, this.ProcessTreadsCount); i++)
+            {
+                this.worker = new Thread(() => this.Run(currentQueue, token)) { IsBackground = true, Name = this.GetType().Name };
+                this.worker.Start();
+            }
         }
     }
 

@@ -14,3 +14,25 @@ public partial class Table
         ApplyAlertTrigger();
     }
 }
+
+public partial class Table
+{
+    private Action deletePressed;
+
+    /// <summary>The Delete key was pressed in the grid (the watchlist removes its selected symbols).</summary>
+    public event Action DeletePressed
+    {
+        add => deletePressed += value;
+        remove => deletePressed -= value;
+    }
+
+    /// <summary>Unselects every row.</summary>
+    public void ClearSelection()
+    {
+        if (selectedItemIds.Count == 0)
+            return;
+        selectedItemIds.Clear();
+        RaiseSelectionChanged();
+        bg.IsDirty = true;
+    }
+}

@@ -427,15 +427,19 @@ public partial class Table
         }
     }
 
-    public void SelectRow(string itemId)
+    /// <summary>Selects the row of that item and returns it (null: no such row).</summary>
+    public TableRow SelectRow(string itemId)
     {
-        if (itemId == null || !rowsLocker.ContainsKey(itemId) || selectedItemIds.Contains(itemId))
-            return;
+        if (itemId == null || !rowsLocker.TryGetValue(itemId, out TableRow row))
+            return null;
+        if (selectedItemIds.Contains(itemId))
+            return row;
         if (selectionType == TableSelectionType.OnlyOneSelectedLine)
             selectedItemIds.Clear();
         selectedItemIds.Add(itemId);
         RaiseSelectionChanged();
         bg.IsDirty = true;
+        return row;
     }
 
     /// <summary>Arrow keys move the selection (and scroll to it); page keys, Home and End scroll.</summary>
@@ -472,6 +476,10 @@ public partial class Table
                 break;
             case NativeKey.End:
                 Scroll(scrollRange);
+                ev.Handled = true;
+                break;
+            case NativeKey.Delete when deletePressed != null:
+                deletePressed();
                 ev.Handled = true;
                 break;
         }

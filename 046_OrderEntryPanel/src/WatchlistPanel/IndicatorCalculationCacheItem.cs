@@ -52,9 +52,11 @@ namespace WatchlistPanel
         {
             // A volume analysis still running is aborted before the history it works on is
             // disposed.
+#if AREA_VOLUME_ANALYSIS
             if (this.Indicator is IVolumeAnalysisIndicator && this.Indicator.HistoricalData?.VolumeAnalysisCalculationProgress != null &&
                 this.Indicator.HistoricalData?.VolumeAnalysisCalculationProgress?.State != VolumeAnalysisCalculationState.Completed)
                 this.Indicator.HistoricalData?.VolumeAnalysisCalculationProgress.AbortLoading();
+#endif
 
             if (this.Indicator != null)
                 this.HistoricalData?.RemoveIndicator(this.Indicator);

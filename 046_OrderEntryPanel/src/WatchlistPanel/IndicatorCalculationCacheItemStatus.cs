@@ -19,5 +19,7 @@ namespace WatchlistPanel
         Canceled,
 
         NotAllowedByLicense,
+
+        Complited,
     }
 }

@@ -98,6 +98,7 @@ namespace WatchlistPanel
                     subject.ProcessStatus = loader.Count <= triesCount ? IndicatorCalculationCacheItemStatus.WaitingForBars : IndicatorCalculationCacheItemStatus.Complited;
                     subject.SetHistoricalData(loader);
 
+#if AREA_VOLUME_ANALYSIS
                     if (subject.Indicator is IVolumeAnalysisIndicator volIndicator)
                     {
                         var volAnalysis = subject.Indicator.HistoricalData.CalculateVolumeProfile(new VolumeAnalysisCalculationParameters
@@ -113,6 +114,7 @@ namespace WatchlistPanel
 
                         volIndicator.VolumeAnalysisData_Loaded();
                     }
+#endif
                 }
             }
             catch (Exception ex)

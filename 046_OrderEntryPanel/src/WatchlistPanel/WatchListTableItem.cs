@@ -5,6 +5,7 @@ namespace WatchlistPanel
     using System.Linq;
 
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
     using TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions;
     using TradingPlatform.PresentationLayer.Plugins.WatchlistPanel;
@@ -518,7 +519,7 @@ namespace WatchlistPanel
         /// <param name="columnIndex">Index of the column.</param>
         /// <param name="requireFormattedValue">Whether the formatted value is required</param>
         /// <returns>(value, formattedValue).</returns>
-        public override (object Value, string FormattedValue) GetCellValue(
+        public override (object, string) GetCellValue(
             int columnIndex,
             bool requireFormattedValue = true,
             bool showUnit = true)

@@ -12,7 +12,7 @@ using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Model
 using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Misc;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions.Table;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+// using TradingPlatform.PresentationLayer.Plugins.Resources; -- Resources is a class (its members are named through it)
 using TradingPlatform.PresentationLayer.Plugins.Services.SymbolsMapping;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using TradingPlatform.PresentationLayer.Plugins.WatchlistPanel;
@@ -1639,7 +1639,7 @@ namespace WatchlistPanel
 
 			toolBarRenderer.AddItem(indicatorManagerToolbarItem = new ToolBarRendererButtonItem
 			{
-				GlyphFont = Fonts.ChartIconsFont12,
+				GlyphFont = Resources.Fonts.ChartIconsFont12,
 				Width = 20,
 				Height = 20,
 				Padding = 5,
@@ -1658,7 +1658,7 @@ namespace WatchlistPanel
 				Mode = ToolBarRendererImageButtonItemMode.Push,
 				HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right,
 				Glyph = "\uE903",
-				GlyphFont = Fonts.IconsFont16,
+				GlyphFont = Resources.Fonts.IconsFont16,
 			});
 
 			addInstrumentToolbarItem.OnMouseClick += (arg) => ShowSymbolLookup();
@@ -1950,7 +1950,7 @@ namespace WatchlistPanel
 		/// </summary>
 		/// <param name="info"></param>
 		/// <param name="settings"></param>
-		public void AddIndicator(IndicatorInfo info, IList<SettingItem> settings) => OnApplyIndicator(info, settings: settings);
+		public void AddIndicator(IndicatorInfo info, IList<SettingItem> settings) => OnApplyIndicator(info, indicatorSettings: settings);
 
 		#endregion
 

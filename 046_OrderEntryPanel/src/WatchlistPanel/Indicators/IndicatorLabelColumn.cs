@@ -53,7 +53,7 @@ namespace WatchlistPanel.Indicators
             UpdateHeaderText();
         }
 
-        public override (object value, string formattedValue) GetCellValue(TableRow row, bool RequireFormattedValue = true, bool showUnit = true, int offset = -1)
+        public override (object, string) GetCellValue(TableRow row, bool RequireFormattedValue = true, bool showUnit = true, int offset = -1)
         {
             // -1 means use the column's own Offset; any other value overrides it for this call.
             if (offset == -1)

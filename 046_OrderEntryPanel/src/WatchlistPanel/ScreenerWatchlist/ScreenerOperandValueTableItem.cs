@@ -64,7 +64,7 @@ namespace WatchlistPanel.ScreenerWatchlist
             HeaderText = operand;
         }
 
-        public override (object value, string formattedValue) GetCellValue(TableRow row, bool RequireFormattedValue = true, bool showUnit = true, int offset = 0)
+        public override (object, string) GetCellValue(TableRow row, bool RequireFormattedValue = true, bool showUnit = true, int offset = 0)
         {
             // Rows in this table are expected to be WatchListTableItem; any other item type throws
             // InvalidCastException.

@@ -37,6 +37,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>A link drawn over a gradient (the symbol details panel's name).</summary>
         GradientRendererLink = Link,
         /// <summary>A numeric spinner (the symbol details panel's name).</summary>
-        NumericSpinner
+        NumericSpinner,
+        /// <summary>A cell edited in place by its setting (the watchlist's comment cell, h/orders); a value of its own.</summary>
+        InPlace = 100
     }
 }

@@ -42,5 +42,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         // the positions panel's names (h/orders)
         Alphabetical = String,
         Numeral = Double,
+        // the watchlist's names (h/orders)
+        Integer = Int,
+        DateAndTime = DateTime,
     }
 }
