@@ -3,6 +3,7 @@ using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 using OrdersPanelPlugin = OrdersPanel.Orders.OrdersPanel;
 using PositionsPanelPlugin = OrdersPanel.Positions.PositionsPanel;
+using WatchlistPanelPlugin = WatchlistPanel.WatchlistPanel;
 
 namespace Panels.Tests;
 
@@ -209,5 +210,29 @@ public class OrdersPanelsTests
         Assert.Contains(id, Vendor.Closed);
         var reversed = Assert.Single(Core.Instance.Positions, p => p.Symbol == symbol);
         Assert.Equal((Side.Sell, 4.0), (reversed.Side, reversed.Quantity));
+    }
+
+    private sealed class DraggedSymbol : ICurrentSymbol
+    {
+        public Symbol CurrentSymbol { get; set; }
+    }
+
+    [Fact]
+    public void Watchlist_shows_its_symbols_quotes_and_a_dropped_symbol_adds_a_row()
+    {
+        var first = Vendor.AddSymbol("WL", 3.10, 3.12);
+        var panel = TablePanelHost.Open<WatchlistPanelPlugin>("WatchlistPanel", new TradingPlatform.PresentationLayer.Plugins.PluginParameters("PARAMETER", new[] { first }));
+        TableItem RowOf(Symbol symbol) => panel.Table.RowsArray.Select(r => r.item).FirstOrDefault(i => i?.CurrentSymbol == symbol);
+
+        // the rows are populated on the panel's loader thread: then they follow the symbol's quotes
+        Assert.True(SpinWait.SpinUntil(() => RowOf(first)?.GetCellValue(9).formatted == "3.10", 5000));
+        Vendor.Quote(first.Id, 3.15, 3.16);
+        Assert.Equal(("3.15", "3.16"), (RowOf(first).GetCellValue(9).formatted, RowOf(first).GetCellValue(11).formatted));
+
+        var second = Vendor.AddSymbol("WL", 8.00, 8.05);
+        panel.OnDragDrop(new NativeDragEventArgs(this, new object[] { new DraggedSymbol { CurrentSymbol = second } }, default));
+
+        Assert.True(SpinWait.SpinUntil(() => RowOf(second)?.GetCellValue(11).formatted == "8.05", 5000));
+        Assert.Equal(2, panel.Table.RowsArray.Count(r => r.item?.CurrentSymbol != null));
     }
 }
