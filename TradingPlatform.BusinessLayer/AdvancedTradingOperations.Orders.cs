@@ -39,6 +39,14 @@ public sealed partial class AdvancedTradingOperations
     /// the market hasn't moved beyond that price in the position's favour.
     /// </summary>
     public AdvancedTradingOperationResult BreakEven(Position position, int offset, string sendingSource)
+        => BreakEven(position, offset, null, sendingSource);
+
+    /// <summary>Moves the stop loss to the open price, the request carrying the vendor's additional parameters (a
+    /// product code).</summary>
+    public AdvancedTradingOperationResult BreakEven(Position position, IList<SettingItem> additionalParameters, string sendingSource)
+        => BreakEven(position, 0, additionalParameters, sendingSource);
+
+    private static AdvancedTradingOperationResult BreakEven(Position position, int offset, IList<SettingItem> additionalParameters, string sendingSource)
     {
         if (position?.Symbol == null)
             return AdvancedTradingOperationResult.Error("No position");
@@ -53,6 +61,8 @@ public sealed partial class AdvancedTradingOperations
         {
             var modify = new ModifyOrderRequestParameters(stop) { SendingSource = sendingSource };
             modify.TriggerPrice = price;
+            if (additionalParameters != null)
+                modify.AdditionalParameters = additionalParameters;
             result = Core.Instance.ModifyOrder(modify);
         }
         else
@@ -64,7 +74,8 @@ public sealed partial class AdvancedTradingOperations
             {
                 Symbol = position.Symbol, Account = position.Account, Side = position.Side == Side.Buy ? Side.Sell : Side.Buy,
                 OrderTypeId = stopType.Id, TriggerPrice = price, Quantity = position.Quantity, PositionId = position.Id,
-                TimeInForce = TimeInForce.GTC, SendingSource = sendingSource
+                TimeInForce = TimeInForce.GTC, SendingSource = sendingSource,
+                AdditionalParameters = additionalParameters ?? new List<SettingItem>()
             });
         }
         return result.Status == TradingOperationResultStatus.Success

@@ -17,7 +17,8 @@ public class ClosedPosition : Position
             Quantity = position.Quantity,
             OpenPrice = position.OpenPrice,
             OpenTime = position.OpenTime,
-            LiquidationPrice = position.LiquidationPrice
+            LiquidationPrice = position.LiquidationPrice,
+            AdditionalInfoItems = position.AdditionalInfo?.ToList() ?? new List<AdditionalInfoItem>()
         }, position.Connection)
     {
         double last = position.Symbol?.Last ?? double.NaN;

@@ -1,3 +1,5 @@
+using TradingPlatform.BusinessLayer.Integration;
+
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>What the positions panel shows of a position: its brackets, current price, fee, swaps, liquidation price.</summary>
@@ -24,9 +26,18 @@ public partial class Position : IUniqueID
     /// <summary>The working limit order that closes this position.</summary>
     public Order TakeProfit => this.FindClosingOrder(b => b == OrderTypeBehavior.Limit);
 
+    /// <summary>Extra facts of the position as the vendor names them (its product code…), null where it gives none.</summary>
+    public AdditionalInfoCollection AdditionalInfo { get; private set; }
+
     public PnLItem Fee => this.CalculatePnL()?.Fee;
 
     public PnLItem Swaps => this.CalculatePnL()?.Swaps;
+
+    private void ApplyDetails(MessageOpenPosition message)
+    {
+        this.LiquidationPrice = message.LiquidationPrice;
+        this.AdditionalInfo = message.AdditionalInfoItems is { Count: > 0 } items ? new AdditionalInfoCollection(items.ToArray()) : null;
+    }
 
     private Order FindClosingOrder(Func<OrderTypeBehavior, bool> behavior)
         => this.Connection?.BusinessObjects.Orders.FirstOrDefault(o =>

@@ -33,7 +33,7 @@ public partial class Position
         this.Quantity = message.Quantity;
         this.OpenPrice = message.OpenPrice;
         this.OpenTime = message.OpenTime;
-        this.LiquidationPrice = message.LiquidationPrice;
+        this.ApplyDetails(message);
         this.Updated?.Invoke(this);
     }
 

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 
@@ -35,37 +36,37 @@ namespace OrdersPanel.Orders.ObroVan
         /// </summary>
         private static readonly List<TableColumnDefinition> columnsDefinition = new()
         {
-            new TableColumnDefinition(loc.key(PRODUCT_CODE_NAME), TableComparingType.String, minWidth: 70, hideResizeSplitter: true)
+            new TableColumnDefinition(loc.key(PRODUCT_CODE_NAME), TableComparingType.String, 70)
             {
                 AllowGrouping = true,
                 HeaderToolTip = loc.key("Identify the category of the order: MIS – for trading in intraday, NRML – for trading for overnight position")
             },
-            new TableColumnDefinition(loc.key(DISCLOSED_QTY_NAME), TableComparingType.Numeric, minWidth: 70, hideResizeSplitter: true)
+            new TableColumnDefinition(loc.key(DISCLOSED_QTY_NAME), TableComparingType.Numeric, 70)
             {
                 AllowGrouping = true,
                 HeaderToolTip = loc.key("Disclosed quantity")
             },
-            new TableColumnDefinition(loc.key(Trailing), TableComparingType.Numeric, minWidth: 70, hideResizeSplitter: true)
+            new TableColumnDefinition(loc.key(Trailing), TableComparingType.Numeric, 70)
             {
                 AllowGrouping = true,
                 HeaderToolTip = loc.key("Trailing SL")
             },
-            new TableColumnDefinition(loc.key(ExchOrderID), TableComparingType.String, minWidth: 70, hideResizeSplitter: true)
+            new TableColumnDefinition(loc.key(ExchOrderID), TableComparingType.String, 70)
             {
                 AllowGrouping = true,
                 HeaderToolTip = loc.key("Exchange Order ID")
             },
-            new TableColumnDefinition(loc.key(AtMarket), TableComparingType.String, minWidth: 70, hideResizeSplitter: true)
+            new TableColumnDefinition(loc.key(AtMarket), TableComparingType.String, 70)
             {
                 AllowGrouping = true,
                 HeaderToolTip = loc.key("At Market")
             },
-            new TableColumnDefinition(loc.key(IsTriggered), TableComparingType.String, minWidth: 70, hideResizeSplitter: true)
+            new TableColumnDefinition(loc.key(IsTriggered), TableComparingType.String, 70)
             {
                 AllowGrouping = true,
                 HeaderToolTip = loc.key("Is Triggered")
             },
-            new TableColumnDefinition(loc.key(OrderStatus), TableComparingType.String, minWidth: 70, hideResizeSplitter: true)
+            new TableColumnDefinition(loc.key(OrderStatus), TableComparingType.String, 70)
             {
                 AllowGrouping = true,
                 HeaderToolTip = loc.key("Order Status")

@@ -110,7 +110,7 @@ namespace OrdersPanel.Positions.ObroVan
                         if (dataObject.AdditionalInfo?.TryGetItem("RealizedMTM", out additionalInfo) == true)
                         {
                             obj = additionalInfo.Value;
-                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency((double)additionalInfo.Value, rounded: true);
+                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency((double)additionalInfo.Value);
                         }
                         else
                         {
@@ -128,7 +128,7 @@ namespace OrdersPanel.Positions.ObroVan
                             // blank when realized is absent, even if gross profit exists.
                             var val = (double)additionalInfo.Value + (dataObject.GrossPnL?.Value ?? 0);
                             obj = val;
-                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency(val, rounded: true);
+                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency(val);
                         }
                         else
                         {
@@ -142,7 +142,7 @@ namespace OrdersPanel.Positions.ObroVan
                         if (dataObject.AdditionalInfo?.TryGetItem("BuyQuantity", out additionalInfo) == true)
                         {
                             obj = additionalInfo.Value;
-                            text = dataObject.Symbol.FormatQuantity((double)additionalInfo.Value, rounded: true);
+                            text = dataObject.Symbol.FormatQuantity((double)additionalInfo.Value);
                         }
                         else
                         {
@@ -170,7 +170,7 @@ namespace OrdersPanel.Positions.ObroVan
                         if (dataObject.AdditionalInfo?.TryGetItem("BuyValue", out additionalInfo) == true)
                         {
                             obj = additionalInfo.Value;
-                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency((double)additionalInfo.Value, rounded: true);
+                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency((double)additionalInfo.Value);
                         }
                         else
                         {
@@ -184,7 +184,7 @@ namespace OrdersPanel.Positions.ObroVan
                         if (dataObject.AdditionalInfo?.TryGetItem("SellQuantity", out additionalInfo) == true)
                         {
                             obj = additionalInfo.Value;
-                            text = dataObject.Symbol.FormatQuantity((double)additionalInfo.Value, rounded: true);
+                            text = dataObject.Symbol.FormatQuantity((double)additionalInfo.Value);
                         }
                         else
                         {
@@ -212,7 +212,7 @@ namespace OrdersPanel.Positions.ObroVan
                         if (dataObject.AdditionalInfo?.TryGetItem("SellValue", out additionalInfo) == true)
                         {
                             obj = additionalInfo.Value;
-                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency((double)additionalInfo.Value, rounded: true);
+                            text = dataObject.Account.AccountCurrency.FormatPriceWithCurrency((double)additionalInfo.Value);
                         }
                         else
                         {

@@ -76,7 +76,7 @@ namespace OrdersPanel.Positions.ObroVan
 
             // The base breakeven item is hidden because this panel offers its own confirmed
             // breakeven with the product code attached.
-            contextMenuManager.modifySLToBreakevenMI.Visible = false;
+            ((ContextMenuManager)contextMenuManager).modifySLToBreakevenMI.Visible = false;
         }
 
         protected override TableItem AssociatedTableItem => new SymphonyPositionTableItem();
