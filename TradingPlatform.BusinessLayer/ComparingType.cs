@@ -48,4 +48,8 @@ public enum ComparingType
     DateTimeType = DateTime,
     INT = Integer,
     Comparable = Double,
+    // the watchlist's indicator label kinds (h/orders): Default is told apart from String there
+    Default = 105,
+    BigInteger = Long,
+    DateAndTime = DateTime,
 }

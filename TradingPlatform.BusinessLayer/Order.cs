@@ -53,6 +53,7 @@ public partial class Order
         this.GroupId = message.GroupId;
         this.TakeProfitItems = message.TakeProfitItems ?? new List<SlTpHolder>();
         this.StopLossItems = message.StopLossItems ?? new List<SlTpHolder>();
+        this.ApplyDetails(message);
         this.Updated?.Invoke(this);
     }
 

@@ -16,4 +16,5 @@ public enum SettingItemValueChangingReason
     Deserialization = Populating,
     /// <summary>The panel's factory default (not a value the user saved).</summary>
     Default = 100,
+    Manually = UserInput, // the watchlist's name (h/orders)
 }

@@ -41,5 +41,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         ,
         /// <summary>An editable text (the account overview panel's custom name).</summary>
         TextBox
+        NumericSpinner,
+        /// <summary>A cell edited in place by its setting (the watchlist's comment cell, h/orders); a value of its own.</summary>
+        InPlace = 100
     }
 }

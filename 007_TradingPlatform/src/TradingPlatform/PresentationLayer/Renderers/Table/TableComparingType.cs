@@ -46,5 +46,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Percentage = Double,
         Count = Int,
         Lexicographically = String
+        // the positions panel's names (h/orders)
+        Alphabetical = String,
+        Numeral = Double,
+        // the watchlist's names (h/orders)
+        Integer = Int,
+        DateAndTime = DateTime,
     }
 }
