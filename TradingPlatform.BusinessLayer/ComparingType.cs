@@ -49,7 +49,7 @@ public enum ComparingType
     INT = Integer,
     Comparable = Double,
     // the watchlist's indicator label kinds (h/orders): Default is told apart from String there
-    Default = 105,
+    Default = 107,
     BigInteger = Long,
     DateAndTime = DateTime,
 }

@@ -51,8 +51,8 @@ public partial class Order
         this.PositionId = message.PositionId;
         this.Comment = message.Comment;
         this.GroupId = message.GroupId;
-        this.TakeProfitItems = message.TakeProfitItems ?? new List<SlTpHolder>();
-        this.StopLossItems = message.StopLossItems ?? new List<SlTpHolder>();
+        this.TakeProfitItems = message.TakeProfitItems?.ToArray() ?? Array.Empty<SlTpHolder>();
+        this.StopLossItems = message.StopLossItems?.ToArray() ?? Array.Empty<SlTpHolder>();
         this.ApplyDetails(message);
         this.Updated?.Invoke(this);
     }

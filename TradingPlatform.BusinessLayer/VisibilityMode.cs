@@ -27,6 +27,5 @@ public enum VisibilityMode
     Internal = HiddenInGUI, // kept in settings, not shown
     // the name 035's QUAREVIA vendor gives its one-time password setting (asked for at sign-in, not shown)
     ExternalLimited = HiddenInGUI,
-    Internal = HiddenInGUI, // kept in settings, not shown,
     NotVisibleInPluginSetting = HiddenInGUI, // the orders panel's name: kept in settings, not shown (h/orders)
 }

@@ -37,11 +37,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>A link drawn over a gradient (the symbol details panel's name).</summary>
         GradientRendererLink = Link,
         /// <summary>A numeric spinner (the symbol details panel's name).</summary>
-        NumericSpinner
-        ,
-        /// <summary>An editable text (the account overview panel's custom name).</summary>
-        TextBox
         NumericSpinner,
+        /// <summary>An editable text (the account overview panel's custom name).</summary>
+        TextBox,
         /// <summary>A cell edited in place by its setting (the watchlist's comment cell, h/orders); a value of its own.</summary>
         InPlace = 100
     }

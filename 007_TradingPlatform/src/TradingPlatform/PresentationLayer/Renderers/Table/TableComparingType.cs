@@ -45,12 +45,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Currency = Double,
         Percentage = Double,
         Count = Int,
-        Lexicographically = String
+        Lexicographically = String,
         // the positions panel's names (h/orders)
         Alphabetical = String,
         Numeral = Double,
         // the watchlist's names (h/orders)
-        Integer = Int,
         DateAndTime = DateTime,
     }
 }
