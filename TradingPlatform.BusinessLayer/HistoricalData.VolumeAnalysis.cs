@@ -8,7 +8,9 @@ public partial class HistoricalData
     /// </summary>
     public VolumeAnalysisCalculationProgress CalculateVolumeProfile(VolumeAnalysisCalculationParameters parameters)
     {
-        var progress = new VolumeAnalysisCalculationProgress();
+        var progress = new VolumeAnalysisCalculationProgress { CalculationParameters = parameters };
+        this.VolumeAnalysisCalculationProgress = progress;
+        var accumulator = new VolumeAnalysisAccumulator(parameters, this.Symbol);
         var bars = this.ToList().OfType<HistoryItem>().ToList();
         if (bars.Count == 0 || this.Symbol == null)
             return progress;
@@ -34,34 +36,37 @@ public partial class HistoricalData
                     PriceLevels = new Dictionary<double, VolumeAnalysisItem>()
                 };
 
-                foreach (var trade in trades.Where(t => t.TicksLeft >= bars[i].TicksLeft && t.TicksLeft < end))
+                foreach (var trade in trades.Where(t => t.TicksLeft >= bars[i].TicksLeft && t.TicksLeft < end && accumulator.Accepts(t)))
                 {
-                    Add(data.Total, trade);
+                    var side = accumulator.Side(trade);
+                    Add(data.Total, trade, side);
                     if (parameters?.CalculatePriceLevels == true)
                     {
-                        if (!data.PriceLevels.TryGetValue(trade.Price, out var level))
-                            data.PriceLevels[trade.Price] = level = new VolumeAnalysisItem();
-                        Add(level, trade);
+                        var price = accumulator.LevelPrice(trade.Price);
+                        if (!data.PriceLevels.TryGetValue(price, out var level))
+                            data.PriceLevels[price] = level = new VolumeAnalysisItem();
+                        Add(level, trade, side);
                     }
                 }
 
                 bars[i].VolumeAnalysisData = data;
+                progress.ReportBar(i);
             }
         });
         return progress;
     }
 
-    private static void Add(VolumeAnalysisItem item, HistoryItemLast trade)
+    internal static void Add(VolumeAnalysisItem item, HistoryItemLast trade, AggressorFlag side)
     {
         item.Trades++;
         item.Volume += trade.Volume;
         item.MaxOneTradeVolume = Math.Max(item.MaxOneTradeVolume, trade.Volume);
-        if (trade.AggressorFlag == AggressorFlag.Buy)
+        if (side == AggressorFlag.Buy)
         {
             item.BuyTrades++;
             item.BuyVolume += trade.Volume;
         }
-        else if (trade.AggressorFlag == AggressorFlag.Sell)
+        else if (side == AggressorFlag.Sell)
         {
             item.SellTrades++;
             item.SellVolume += trade.Volume;

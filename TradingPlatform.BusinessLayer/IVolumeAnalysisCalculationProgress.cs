@@ -10,6 +10,9 @@ public interface IVolumeAnalysisCalculationProgress
 
     bool IsAborted { get; }
 
+    /// <summary>The settings the calculation runs with.</summary>
+    VolumeAnalysisCalculationParameters CalculationParameters { get; }
+
     event EventHandler<VolumeAnalysisTaskEventArgs> StateChanged;
 
     event EventHandler<VolumeAnalysisTaskEventArgs> ProgressChanged;

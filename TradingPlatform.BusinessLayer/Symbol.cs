@@ -111,7 +111,15 @@ public partial class Symbol
     {
         parameters.Symbol ??= this;
         parameters.SymbolId ??= this.Id;
-        return new HistoricalData(this, parameters, this.Connection?.LoadHistory(parameters) ?? new List<IHistoryItem>());
+        try
+        {
+            return new HistoricalData(this, parameters, this.Connection?.LoadHistory(parameters) ?? new List<IHistoryItem>());
+        }
+        finally
+        {
+            if (parameters.ProgressInfo != null)
+                parameters.ProgressInfo.Percentage = 100;
+        }
     }
 
     internal void OnMessageQuote(MessageQuote quote)

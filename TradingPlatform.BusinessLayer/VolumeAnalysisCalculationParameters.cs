@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>How a history's volume analysis is calculated.</summary>
-public class VolumeAnalysisCalculationParameters
+public partial class VolumeAnalysisCalculationParameters
 {
     /// <summary>Whether the volumes by price level are calculated too (not only each item's totals).</summary>
     public bool CalculatePriceLevels { get; set; }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A running volume analysis calculation: wait for it, or abort it.</summary>
-public sealed class VolumeAnalysisCalculationProgress : IDisposable
+public sealed partial class VolumeAnalysisCalculationProgress : IDisposable
 {
     private readonly CancellationTokenSource abort = new();
     private Task task = Task.CompletedTask;
@@ -9,7 +9,7 @@ public sealed class VolumeAnalysisCalculationProgress : IDisposable
     internal CancellationToken Token => this.abort.Token;
 
     internal void Start(Action<CancellationToken> calculation)
-        => this.task = Task.Run(() => calculation(this.abort.Token));
+        => this.task = Task.Run(() => this.Run(calculation));
 
     public bool IsCompleted => this.task.IsCompleted;
 
