@@ -141,64 +141,62 @@ internal sealed class ChangesDaySummaryTemplate : InfoWindowTemplate
     }
 }
 
-/// <summary>How the info panel follows the mouse: its hover and drag state, and where a move puts it.</summary>
+/// <summary>How the info panel follows the mouse: its hover and drag state, and where a move puts it (through its position calculator).</summary>
 internal abstract class InfoWindowTemplateRenderer
 {
-    protected readonly ChartWindow Window;
+    private readonly 난.난냼 calculator;
 
-    protected InfoWindowTemplateRenderer(ChartWindow window) => this.Window = window;
+    protected InfoWindowTemplateRenderer(난.난냼 calculator) => this.calculator = calculator;
 
-    public bool IsMouseIn { get; set; }
-    public bool IsMouseLeaveChart { get; set; } = true;
-    public Point CurrentMousePosition { get; set; }
-    public Point LastMouseMove { get; set; }
+    public bool IsMouseIn { get => this.calculator.IsMouseIn; set => this.calculator.IsMouseIn = value; }
+    public bool IsMouseLeaveChart { get => this.calculator.IsMouseLeaveChart; set => this.calculator.IsMouseLeaveChart = value; }
+    public Point CurrentMousePosition { get => this.calculator.CurrentMousePosition; set => this.calculator.CurrentMousePosition = value; }
+    public Point LastMouseMove { get => this.calculator.LastMouseMove; set => this.calculator.LastMouseMove = value; }
 
     /// <summary>Moves the panel's bounds for the mouse's last move and tells the docking that follows.</summary>
-    public abstract InfoWindowDockingType UpdateBounds(ref Rectangle bounds, InfoWindowDockingType docked, Rectangle bottomBounds, Rectangle floatingBounds);
-
-    protected Rectangle Client => this.Window?.ClientRectangle ?? Rectangle.Empty;
+    public InfoWindowDockingType UpdateBounds(ref Rectangle bounds, InfoWindowDockingType docked, Rectangle designBounds, Rectangle contentBounds)
+        => this.calculator.낿(ref bounds, docked, designBounds, contentBounds);
 }
 
-/// <summary>A panel dragged by the mouse: it docks at the top or bottom when brought to that edge, else floats.</summary>
+/// <summary>A panel dragged by the mouse, docking at the top or bottom edge or floating (the chart's InfoWindowPositionCalculator).</summary>
 internal sealed class TemplateRenderer : InfoWindowTemplateRenderer
 {
-    private const int DockDistance = 5;
-
-    public TemplateRenderer(ChartWindow window) : base(window)
+    public TemplateRenderer(ChartWindow window) : base(new InfoWindowPositionCalculator(window))
     {
-    }
-
-    public override InfoWindowDockingType UpdateBounds(ref Rectangle bounds, InfoWindowDockingType docked, Rectangle bottomBounds, Rectangle floatingBounds)
-    {
-        var client = this.Client;
-        bounds.Offset(this.CurrentMousePosition.X - this.LastMouseMove.X, this.CurrentMousePosition.Y - this.LastMouseMove.Y);
-        if (bounds.Top <= client.Top + DockDistance)
-            return InfoWindowDockingType.Top;
-        if (bounds.Bottom >= client.Bottom - DockDistance)
-            return InfoWindowDockingType.Bottom;
-        return InfoWindowDockingType.None;
     }
 }
 
 /// <summary>A panel attached to the cursor: it stands beside the mouse, inside the window, and keeps its docking.</summary>
 internal sealed class ShortTemplate : InfoWindowTemplateRenderer
 {
-    private const int CursorDistance = 15;
-
-    public ShortTemplate(ChartWindow window) : base(window)
+    public ShortTemplate(ChartWindow window) : base(new CursorPositionCalculator(window))
     {
     }
 
-    public override InfoWindowDockingType UpdateBounds(ref Rectangle bounds, InfoWindowDockingType docked, Rectangle bottomBounds, Rectangle floatingBounds)
+    private sealed class CursorPositionCalculator : 난.난냼
     {
-        var client = this.Client;
-        int x = this.CurrentMousePosition.X + CursorDistance, y = this.CurrentMousePosition.Y + CursorDistance;
-        // On the left of the cursor (above it) where the panel would leave the window on the right (bottom).
-        if (x + bounds.Width > client.Right)
-            x = this.CurrentMousePosition.X - CursorDistance - bounds.Width;
-        if (y + bounds.Height > client.Bottom)
-            y = this.CurrentMousePosition.Y - CursorDistance - bounds.Height;
-        bounds.Location = new Point(Math.Max(client.Left, x), Math.Max(client.Top, y));
-        return docked;
+        private const int CursorDistance = 15;
+        private readonly ChartWindow window;
+
+        public CursorPositionCalculator(ChartWindow window) => this.window = window;
+
+        public Point LastMouseMove { get; set; }
+        public Point CurrentMousePosition { get; set; }
+        public bool IsMouseIn { get; set; }
+        public bool IsMouseLeaveChart { get; set; } = true;
+
+        public InfoWindowDockingType 낿(ref Rectangle bounds, InfoWindowDockingType docked, Rectangle designRect, Rectangle contentRect)
+        {
+            var client = this.window?.ClientRectangle ?? Rectangle.Empty;
+            int x = this.CurrentMousePosition.X + CursorDistance, y = this.CurrentMousePosition.Y + CursorDistance;
+            // On the left of (above) the cursor where the panel would leave the window on the right (bottom).
+            if (x + bounds.Width > client.Right)
+                x = this.CurrentMousePosition.X - CursorDistance - bounds.Width;
+            if (y + bounds.Height > client.Bottom)
+                y = this.CurrentMousePosition.Y - CursorDistance - bounds.Height;
+            bounds.Location = new Point(Math.Max(client.Left, x), Math.Max(client.Top, y));
+            this.LastMouseMove = this.CurrentMousePosition;
+            return docked;
+        }
     }
 }

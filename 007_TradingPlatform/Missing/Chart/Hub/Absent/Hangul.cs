@@ -1,0 +1,234 @@
+// Absent from the repository: classes under obfuscated (Hangul) names that the chart's centre uses, written from
+// their uses (the names are kept as the callers write them).
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Chart;
+using TradingPlatform.BusinessLayer.Native;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Renderers.Chart;
+using TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow;
+
+namespace 너
+{
+    /// <summary>A clickable zone of the quick order entry panel: its area, hover flag and click action.</summary>
+    internal sealed class 너냾
+    {
+        /// <summary>The zone's area on the chart.</summary>
+        public Rectangle 낒냎냷;
+
+        /// <summary>Whether the mouse is over it.</summary>
+        public bool 낒냎냌;
+
+        /// <summary>What a click on it does.</summary>
+        public Action 낒냎냊;
+    }
+
+    /// <summary>Whether the quick order entry panel is being dragged.</summary>
+    internal enum 너낖
+    {
+        낒냎냛,
+        낒냎낧,
+    }
+
+    /// <summary>Whether a scale (price or time) is being dragged.</summary>
+    internal enum 너냉
+    {
+        낒낰낗,
+        낒낰냕,
+    }
+
+    /// <summary>Whether the chart's scroller thumb is being dragged.</summary>
+    internal enum 너넃
+    {
+        낒냎냲,
+        낒냎넂,
+    }
+
+    /// <summary>Extra data a bar's screen item carries (none of the callers reads it yet).</summary>
+    internal sealed class 너넀
+    {
+    }
+}
+
+namespace 난
+{
+    /// <summary>Places the info window as the mouse moves: the mouse positions and the move that gives the new bounds and docking.</summary>
+    internal interface 난냼
+    {
+        Point LastMouseMove { get; set; }
+        Point CurrentMousePosition { get; set; }
+        bool IsMouseIn { get; set; }
+        bool IsMouseLeaveChart { get; set; }
+
+        InfoWindowDockingType 낿(ref Rectangle bounds, InfoWindowDockingType dockingType, Rectangle designRect, Rectangle contentRect);
+    }
+}
+
+namespace 냣
+{
+    /// <summary>
+    /// A button a chart tool draws on the chart (start/stop, settings, toggles): its text, active state and area; the
+    /// tool passes it the chart's mouse events and it calls its click handlers on a click inside it.
+    /// </summary>
+    internal class 냣냂
+    {
+        private const int Padding = 6;
+        private const int ButtonHeight = 20;
+        private readonly List<Action<냣냂>> clickHandlers = new();
+        private bool hovered;
+        private bool pressed;
+        private SolidBrush backBrush;
+        private SolidBrush activeBrush;
+        private SolidBrush hoverBrush;
+        private SolidBrush textBrush;
+
+        public 냣냂() => this.낿();
+
+        public string Text { get; set; } = string.Empty;
+
+        /// <summary>Shown as switched on (or enabled).</summary>
+        public bool IsActive { get; set; }
+
+        /// <summary>Where it was drawn last.</summary>
+        public Rectangle ClientRectangle { get; private set; }
+
+        /// <summary>The chart it is drawn on (for the screen position of what it opens).</summary>
+        public Chart Chart { get; set; }
+
+        public Font Font { get; set; } = SystemFonts.DefaultFont;
+
+        /// <summary>Adds a click handler.</summary>
+        public void 낿(Action<냣냂> onClick) => this.clickHandlers.Add(onClick);
+
+        /// <summary>Draws it with its left-top corner at (x, y), as wide as its text.</summary>
+        public void 낿(Graphics gr, int x, int y)
+        {
+            var size = gr.MeasureString(this.Text ?? string.Empty, this.Font);
+            this.ClientRectangle = new Rectangle(x, y, (int)Math.Ceiling(size.Width) + 2 * Padding, ButtonHeight);
+            gr.FillRectangle(this.hovered ? this.hoverBrush : this.IsActive ? this.activeBrush : this.backBrush, this.ClientRectangle);
+            gr.DrawString(this.Text ?? string.Empty, this.Font, this.textBrush, x + Padding, y + (ButtonHeight - size.Height) / 2);
+        }
+
+        /// <summary>Takes the theme's colours.</summary>
+        public void 낿()
+        {
+            var theme = Application.Instance?.Themes?.SelectedTheme;
+            this.backBrush = new SolidBrush(theme?.SecondaryBackColor ?? Color.DimGray);
+            this.activeBrush = new SolidBrush(theme?.AccentTextColor ?? Color.SteelBlue);
+            this.hoverBrush = new SolidBrush(theme?.SecondaryTextColor ?? Color.Gray);
+            this.textBrush = new SolidBrush(Color.White);
+        }
+
+        /// <summary>Mouse move: hover when over it.</summary>
+        public void 낿(ChartMouseNativeEventArgs e)
+        {
+            bool over = this.ClientRectangle.Contains(e.Location);
+            if (over != this.hovered)
+            {
+                this.hovered = over;
+                e.NeedRedraw = true;
+            }
+        }
+
+        /// <summary>Mouse down: remembers a press inside it.</summary>
+        public void 낭(ChartMouseNativeEventArgs e) => this.pressed = this.ClientRectangle.Contains(e.Location);
+
+        /// <summary>Mouse click: a press and release inside it is a click.</summary>
+        public void 낒(ChartMouseNativeEventArgs e)
+        {
+            if (!this.pressed || !this.ClientRectangle.Contains(e.Location))
+                return;
+            this.pressed = false;
+            e.NeedRedraw = true;
+            this.OnClick(e);
+        }
+
+        protected virtual void OnClick(ChartMouseNativeEventArgs e)
+        {
+            foreach (var handler in this.clickHandlers.ToArray())
+                handler(this);
+        }
+
+        /// <summary>The screen point under the button, for a menu or editor it opens.</summary>
+        protected Point ScreenPointBelow(ChartMouseNativeEventArgs e)
+        {
+            var renderer = this.Chart as TradingPlatform.PresentationLayer.Renderers.Renderer ?? e.Chart as TradingPlatform.PresentationLayer.Renderers.Renderer;
+            return renderer?.PointToScreen(this.ClientRectangle.Left, this.ClientRectangle.Bottom) ?? new Point(this.ClientRectangle.Left, this.ClientRectangle.Bottom);
+        }
+    }
+
+    /// <summary>A button whose click opens a menu of the items its factory makes (<see cref="낒낦냓"/>).</summary>
+    internal sealed class 냣냅 : 냣냂
+    {
+        /// <summary>Makes the menu's items when it opens.</summary>
+        public Func<List<NativeMenuItem>> 낒낦냓;
+
+        protected override void OnClick(ChartMouseNativeEventArgs e)
+        {
+            base.OnClick(e);
+            var items = this.낒낦냓?.Invoke();
+            if (items == null || items.Count == 0)
+                return;
+            var menu = new NativeContextMenu { Items = items, Position = this.ScreenPointBelow(e) };
+            Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
+            {
+                Name = g.qf.낲(),
+                Parameters = new PluginParameters(g.qf.낽(), menu)
+            });
+        }
+    }
+
+    /// <summary>A button whose click opens an editor of the one setting its factory makes (<see cref="낒낦냌"/>); the edited value goes to its value handlers.</summary>
+    internal sealed class 냣낞 : 냣냂
+    {
+        private readonly List<Action<object>> valueHandlers = new();
+
+        /// <summary>Makes the setting to edit when it opens.</summary>
+        public Func<SettingItem> 낒낦냌;
+
+        /// <summary>Adds a handler of the edited value.</summary>
+        public void 낿(Action<object> onValue) => this.valueHandlers.Add(onValue);
+
+        protected override void OnClick(ChartMouseNativeEventArgs e)
+        {
+            base.OnClick(e);
+            var setting = this.낒낦냌?.Invoke();
+            if (setting == null)
+                return;
+            Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
+            {
+                Name = PluginSettingsPredefinedKeys.SettingsScreenPluginName,
+                Parameters = new PluginParameters(PluginSettingsPredefinedKeys.CustomizableParameter, new OneSetting(setting, this))
+                    .Add(PluginSettingsPredefinedKeys.TitleParameter, this.Text)
+            });
+        }
+
+        /// <summary>The one setting as the settings screen edits it; applying it hands the value to the button's handlers.</summary>
+        private sealed class OneSetting : ICustomizable
+        {
+            private readonly SettingItem setting;
+            private readonly 냣낞 owner;
+
+            public OneSetting(SettingItem setting, 냣낞 owner)
+            {
+                this.setting = setting;
+                this.owner = owner;
+            }
+
+            public IList<SettingItem> Settings
+            {
+                get => new List<SettingItem> { this.setting };
+                set
+                {
+                    var item = value?.GetItemByName(this.setting.Name);
+                    if (item == null)
+                        return;
+                    foreach (var handler in this.owner.valueHandlers.ToArray())
+                        handler(item.Value);
+                }
+            }
+        }
+    }
+}
