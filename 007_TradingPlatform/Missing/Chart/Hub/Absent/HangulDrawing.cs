@@ -1,4 +1,4 @@
-// Absent from the repository: the tools' drawing helper under its obfuscated name (난.난낦), written from the tool
+// Absent from the repository: the drawing helpers under obfuscated names (난.난낦 for the tools, 난.난낸 for plates), written from the
 // views' calls: lines, polylines, polygons and curves drawn inside a rectangle (the window), with lines cut to it
 // first so that far-away points never reach GDI+.
 using System;
@@ -108,5 +108,99 @@ namespace 난
             p2 = new PointF((float)(a.X + t1 * dx), (float)(a.Y + t1 * dy));
             return true;
         }
+    }
+}
+
+namespace 난
+{
+    /// <summary>
+    /// The chart's plates and buttons: a rectangle with rounded corners, filled (with a brush, or a vertical gradient
+    /// between two colours), outlined and with its text centred in it.
+    /// </summary>
+    internal static class 난낸
+    {
+        public static void 낿(Graphics gr, Rectangle rect, int radius, string text, Brush back, Color textColor, Pen border = null,
+            bool rounding = true, StringFormat stringFormat = null, Font font = null, bool rectContainsAdjustment = false,
+            bool shouldDrawText = true, int textOffsetY = 0)
+            => Draw(gr, rect, radius, text, back, textColor, border, rounding, stringFormat, font, rectContainsAdjustment, shouldDrawText, textOffsetY, TradingPlatform.PresentationLayer.Renderers.Chart.RoundedStyle.All);
+
+        public static void 낿(Graphics gr, Rectangle rect, int radius, string text, Brush back, Color textColor, Pen border,
+            bool rounding, StringFormat stringFormat, Font font, bool rectContainsAdjustment, bool shouldDrawText,
+            TradingPlatform.PresentationLayer.Renderers.Chart.RoundedStyle style)
+            => Draw(gr, rect, radius, text, back, textColor, border, rounding, stringFormat, font, rectContainsAdjustment, shouldDrawText, 0, style);
+
+        /// <summary>The same, filled with a vertical gradient from the first colour to the second.</summary>
+        public static void 낿(Graphics gr, Rectangle rect, int radius, string text, Color gradientStart, Color gradientEnd, Color textColor, Pen border,
+            bool rounding, StringFormat stringFormat, Font font, bool rectContainsAdjustment, bool shouldDrawText)
+        {
+            if (rect.Width <= 0 || rect.Height <= 0)
+                return;
+            using var brush = new LinearGradientBrush(rect, gradientStart, gradientEnd, LinearGradientMode.Vertical);
+            Draw(gr, rect, radius, text, brush, textColor, border, rounding, stringFormat, font, rectContainsAdjustment, shouldDrawText, 0, TradingPlatform.PresentationLayer.Renderers.Chart.RoundedStyle.All);
+        }
+
+        /// <param name="rounding">Draw with anti-aliasing (smooth corners).</param>
+        /// <param name="rectContainsAdjustment">The rectangle includes its right and bottom pixel lines (outline drawn one pixel inside).</param>
+        private static void Draw(Graphics gr, Rectangle rect, int radius, string text, Brush back, Color textColor, Pen border, bool rounding,
+            StringFormat stringFormat, Font font, bool rectContainsAdjustment, bool shouldDrawText, int textOffsetY,
+            TradingPlatform.PresentationLayer.Renderers.Chart.RoundedStyle style)
+        {
+            if (rect.Width <= 0 || rect.Height <= 0)
+                return;
+            if (rectContainsAdjustment)
+            {
+                rect.Width -= 1;
+                rect.Height -= 1;
+            }
+
+            var smoothing = gr.SmoothingMode;
+            if (rounding)
+                gr.SmoothingMode = SmoothingMode.AntiAlias;
+            try
+            {
+                using var path = RoundedPath(rect, Math.Min(radius, Math.Min(rect.Width, rect.Height) / 2), style);
+                if (back != null)
+                    gr.FillPath(back, path);
+                if (border != null)
+                    gr.DrawPath(border, path);
+            }
+            finally
+            {
+                gr.SmoothingMode = smoothing;
+            }
+
+            if (!shouldDrawText || string.IsNullOrEmpty(text) || textColor.IsEmpty)
+                return;
+            using var textBrush = new SolidBrush(textColor);
+            using var format = stringFormat == null ? new StringFormat { Alignment = StringAlignment.Center, LineAlignment = StringAlignment.Center } : null;
+            var textRect = new RectangleF(rect.X, rect.Y + textOffsetY, rect.Width, rect.Height);
+            gr.DrawString(text, font ?? SystemFonts.DefaultFont, textBrush, textRect, stringFormat ?? format);
+        }
+
+        private static GraphicsPath RoundedPath(Rectangle r, int radius, TradingPlatform.PresentationLayer.Renderers.Chart.RoundedStyle style)
+        {
+            var path = new GraphicsPath();
+            if (radius <= 0)
+            {
+                path.AddRectangle(r);
+                return path;
+            }
+            int d = radius * 2;
+            path.AddArc(r.Left, r.Top, d, d, 180, 90);
+            path.AddArc(r.Right - d, r.Top, d, d, 270, 90);
+            path.AddArc(r.Right - d, r.Bottom - d, d, d, 0, 90);
+            path.AddArc(r.Left, r.Bottom - d, d, d, 90, 90);
+            path.CloseFigure();
+            return path;
+        }
+    }
+}
+
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>Which corners of a plate are rounded.</summary>
+    public enum RoundedStyle
+    {
+        All,
     }
 }
