@@ -11,4 +11,7 @@ public enum EveryPriceInsideBarDirection
     Auto = ByBarDirection, // the names 007's quote builders use
     Up = FromLowToHigh,
     Down = FromHighToLow,
+    ByBarType = ByBarDirection, // the names 007's every-price quote makers use
+    DownUpDown = FromLowToHigh,
+    UpDownUp = FromHighToLow,
 }
