@@ -1,0 +1,167 @@
+// Absent from the repository: pieces of the cluster (footprint) chart, written from ClusterChartRenderer and the
+// volume profile content settings: a bar's cluster data (the repository's ClusterBarData), a bar's zero prints and
+// unfinished auctions, and the POC extension lines (their settings, which are the content settings' "misc" settings,
+// and the manager that ends each line at the first later bar that trades through its price).
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Linq;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
+
+namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
+{
+    /// <summary>
+    /// The "other" settings of a volume profile content: whether the POC of the last bars is extended to the right
+    /// until a later bar trades through it, how many bars, and the line's style. The content forwards its Enabled and
+    /// Field to it.
+    /// </summary>
+    internal class VolumeProfileMiscSettings : IDisposable
+    {
+        public const string ExtendPocName = "ExtendPOCUntilIntersection";
+        public const string NumberOfLastBarsName = "NumberOfLastBars";
+        public const string PocLineName = "POCExtensionLine";
+
+        private LineOptions pocLine = new() { Color = Color.Orange, Width = 1, LineStyle = LineStyle.Solid };
+
+        public bool Enabled { get; set; }
+        public VolumeAnalysisField Field { get; set; } = VolumeAnalysisField.Volume;
+        public bool ExtendPOCUntilIntersection { get; set; }
+        public int NumberOfLastBars { get; set; } = 10;
+
+        /// <summary>The pen of the extension lines (from the line setting).</summary>
+        public Pen PocPen { get; private set; } = new(Color.Orange, 1);
+
+        public LineOptions PocLine
+        {
+            get => this.pocLine;
+            set
+            {
+                this.pocLine = value ?? this.pocLine;
+                var old = this.PocPen;
+                this.PocPen = TradingPlatform.PresentationLayer.Renderers.Chart.Utils.ProcessPen(this.pocLine.Color, this.pocLine.Width, this.pocLine.LineStyle);
+                old?.Dispose();
+            }
+        }
+
+        /// <summary>The settings, shown under the POC highlight switch (relation) in its group.</summary>
+        public IList<SettingItem> CreateSettings(SettingItemRelation relation, SettingItemSeparatorGroup group) => new List<SettingItem>
+        {
+            new SettingItemBoolean(ExtendPocName, this.ExtendPOCUntilIntersection, 0) { Relation = relation, SeparatorGroup = group },
+            new SettingItemInteger(NumberOfLastBarsName, this.NumberOfLastBars, 1) { Minimum = 1, Maximum = 1000, Relation = relation, SeparatorGroup = group },
+            new SettingItemLineOptions(PocLineName, this.PocLine, 2) { Relation = relation, SeparatorGroup = group },
+        };
+
+        /// <summary>Takes the edited values; the chart is to be reloaded when the lines change.</summary>
+        public void ApplySettings(IList<SettingItem> settings, ref bool reloadChart)
+        {
+            if (settings.GetItemByName(ExtendPocName)?.Value is bool extend && extend != this.ExtendPOCUntilIntersection)
+            {
+                this.ExtendPOCUntilIntersection = extend;
+                reloadChart = true;
+            }
+            if (settings.GetItemByName(NumberOfLastBarsName)?.Value is int count && count != this.NumberOfLastBars)
+            {
+                this.NumberOfLastBars = count;
+                reloadChart = true;
+            }
+            if (settings.GetItemByName(PocLineName)?.Value is LineOptions line)
+                this.PocLine = line;
+        }
+
+        public void Dispose() => this.PocPen?.Dispose();
+    }
+}
+
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    /// <summary>A bar's cluster data as the cluster chart draws it: its volume analysis, time and symbol (the repository's ClusterBarData).</summary>
+    internal sealed class ClusterChartHistoryItemData : ImbalanceData.ClusterBarData
+    {
+        public ClusterChartHistoryItemData(VolumeAnalysisData volumeAnalysisData, long utcTimeTicks, Symbol symbol)
+            : base(volumeAnalysisData)
+        {
+            this.UtcTimeTicks = utcTimeTicks;
+            this.Symbol = symbol;
+        }
+    }
+
+    /// <summary>A bar's zero prints (a side with no volume at the bar's top or bottom level) and unfinished auctions (both sides traded at the extreme).</summary>
+    internal sealed class CumulativeImbalancesCounts
+    {
+        public bool TopZero { get; set; }
+        public bool BottomZero { get; set; }
+        public bool HasTopUnfinishedAuction { get; set; }
+        public bool HasBottomUnfinishedAuction { get; set; }
+    }
+
+    /// <summary>The chart's settings of the POC extension lines (the content settings' misc settings).</summary>
+    internal sealed class ExtensionLineSettings : VolumeProfileMiscSettings
+    {
+    }
+
+    /// <summary>A POC extension line: from its bar to the first later bar that trades through the price (long.MaxValue: still open).</summary>
+    internal sealed class ExtensionLineInfo
+    {
+        public double Price { get; init; }
+        public long StartTime { get; init; }
+        public long EndTime { get; set; } = long.MaxValue;
+        public bool IsValid { get; init; } = true;
+        public Pen Pen { get; init; }
+    }
+
+    /// <summary>
+    /// Builds the POC extension lines of the last bars for each enabled setting: the bar's POC (the level with the
+    /// most of the setting's field) carried right until a later bar's range covers it.
+    /// </summary>
+    internal sealed class ExtensionLinesManager
+    {
+        private readonly ExtensionLineSettings[] settings;
+        private readonly object sync = new();
+        private ExtensionLineInfo[] lines = Array.Empty<ExtensionLineInfo>();
+
+        public ExtensionLinesManager(ExtensionLineSettings[] settings) => this.settings = settings.Where(s => s != null).ToArray();
+
+        public bool IsUpdated { get; private set; }
+
+        public IEnumerable<ExtensionLineInfo> ExtensionsLinesInfo => this.lines;
+
+        public void Update(HistoricalData history, ClusterChartDataSourceUpdateReason reason)
+        {
+            lock (this.sync)
+            {
+                this.IsUpdated = false;
+                var result = new List<ExtensionLineInfo>();
+                if (history != null)
+                {
+                    foreach (var setting in this.settings.Where(s => s.Enabled && s.ExtendPOCUntilIntersection))
+                    {
+                        int count = Math.Min(setting.NumberOfLastBars, history.Count - 1);
+                        // Offset 0 is the live bar: it starts no line but can end older ones.
+                        for (int offset = 1; offset <= count; offset++)
+                        {
+                            var bar = history[offset, SeekOriginHistory.End];
+                            var levels = bar.VolumeAnalysisData?.PriceLevels;
+                            if (levels == null || levels.Count == 0)
+                                continue;
+                            double poc = levels.OrderByDescending(l => l.Value.GetValue(setting.Field)).First().Key;
+                            var line = new ExtensionLineInfo { Price = poc, StartTime = bar.TicksLeft, Pen = setting.PocPen };
+                            for (int later = offset - 1; later >= 0; later--)
+                            {
+                                var next = history[later, SeekOriginHistory.End];
+                                if (next[PriceType.Low] <= poc && next[PriceType.High] >= poc)
+                                {
+                                    line.EndTime = next.TicksLeft;
+                                    break;
+                                }
+                            }
+                            result.Add(line);
+                        }
+                    }
+                }
+                this.lines = result.ToArray();
+                this.IsUpdated = true;
+            }
+        }
+    }
+}
