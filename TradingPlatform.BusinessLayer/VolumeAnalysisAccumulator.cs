@@ -2,7 +2,7 @@ namespace TradingPlatform.BusinessLayer;
 
 /// <summary>
 /// Applies a calculation's settings to the trades it adds up: the volume filter and the sessions, the price level a
-/// trade falls in (the tick size times the custom step) and the trade's side (its aggressor flag, or by the tick rule:
+/// trade falls in (the tick size times the custom step, where one is set) and the trade's side (its aggressor flag, or by the tick rule:
 /// a higher price than the previous trade buys, a lower one sells, the same price keeps the previous side).
 /// </summary>
 internal sealed class VolumeAnalysisAccumulator
@@ -15,8 +15,10 @@ internal sealed class VolumeAnalysisAccumulator
     public VolumeAnalysisAccumulator(VolumeAnalysisCalculationParameters parameters, Symbol symbol)
     {
         this.parameters = parameters;
+        // Levels are merged only when asked (a custom tick size or a step of several ticks); else each price is its own level.
+        bool custom = parameters != null && (parameters.CustomTickSize > 0 || parameters.CustomStep > 1);
         double tick = parameters != null && parameters.CustomTickSize > 0 ? parameters.CustomTickSize : symbol?.TickSize ?? 0;
-        this.step = tick * Math.Max(1, parameters?.CustomStep ?? 1);
+        this.step = custom ? tick * Math.Max(1, parameters.CustomStep) : 0;
     }
 
     public bool Accepts(HistoryItemLast trade)

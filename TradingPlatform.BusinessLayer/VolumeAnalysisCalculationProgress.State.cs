@@ -32,6 +32,13 @@ public sealed partial class VolumeAnalysisCalculationProgress : IVolumeAnalysisC
         this.StateChanged?.Invoke(this, new VolumeAnalysisTaskEventArgs(value));
     }
 
+    /// <summary>Waiting from the moment it is started (so no caller sees it finished before it ran).</summary>
+    private Task Launch(Action<CancellationToken> calculation)
+    {
+        this.state = VolumeAnalysisCalculationState.Waiting;
+        return Task.Run(() => this.Run(calculation));
+    }
+
     private void Run(Action<CancellationToken> calculation)
     {
         this.SetState(VolumeAnalysisCalculationState.Processing);

@@ -9,7 +9,7 @@ public sealed partial class VolumeAnalysisCalculationProgress : IDisposable
     internal CancellationToken Token => this.abort.Token;
 
     internal void Start(Action<CancellationToken> calculation)
-        => this.task = Task.Run(() => this.Run(calculation));
+        => this.task = this.Launch(calculation);
 
     public bool IsCompleted => this.task.IsCompleted;
 
