@@ -189,7 +189,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItemNullableIntViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_CLUSTER_LEVELS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.ClusterColoringLevelsCollection:
                         result = new SettingItemClusterColoringLevelsViewController(bindedObject, settingItem, parentId);
                         break;
