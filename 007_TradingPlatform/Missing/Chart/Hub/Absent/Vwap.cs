@@ -318,5 +318,24 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
 
         /// <summary>The band's distance from the VWAP at the item (coefficient or percent, as set).</summary>
         public double DeviationValueFunc(IVwapHistoryItem item) => this.CalculateCurrentValue(item);
+
+        /// <summary>Back to the band's defaults (its label kept).</summary>
+        public void SetDefaultValues() => this.ResetParameters();
+
+        /// <summary>Takes the theme's colours for its lines, area and label.</summary>
+        public void SetStyles() => this.SetTheme();
+
+        /// <summary>
+        /// Takes the band's edited settings. Any change of a band makes the settings rebuild their list of enabled bands;
+        /// a change of what is shown or of the values also asks for the forward extensions again. The VWAP itself
+        /// (basePeriodChanged) needs no recalculation: a band is computed from each item's coefficients.
+        /// </summary>
+        public void Validate(IList<SettingItem> settings, ref bool forwardExtensionsChanged, ref bool basePeriodChanged, ref bool deviationsChanged, bool allowAlerts)
+        {
+            bool wholeHistory = false, recalculate = false, redraw = false;
+            this.Update(settings, ref wholeHistory, ref recalculate, ref redraw, allowAlerts);
+            forwardExtensionsChanged |= wholeHistory || recalculate;
+            deviationsChanged |= wholeHistory || recalculate || redraw;
+        }
     }
 }
