@@ -54,6 +54,46 @@ namespace 너
 
 namespace 난
 {
+    /// <summary>The info window's value helpers: whether a bar index is outside the series, and a series value as the chart shows it.</summary>
+    internal static class 난냮
+    {
+        /// <summary>True when the index is no bar of the series (the item then shows its empty value).</summary>
+        public static bool 낿(int barIndex, ChartCashItemSeries series) => series == null || barIndex < 0 || barIndex >= series.Count;
+
+        /// <summary>A series value as the price scale shows it: percent on a relative scale, else the symbol's price format (a log scale's value taken back to the price).</summary>
+        public static string 낿(double value, ChartCashItemSeries series, Symbol symbol, ChartMvcModel model)
+        {
+            var settings = series?.settings;
+            switch (settings?.DataType)
+            {
+                case ChartCashItemSeriesDataType.Relative:
+                    return value.ToString("F2", System.Globalization.CultureInfo.CurrentCulture) + " %";
+                case ChartCashItemSeriesDataType.Log:
+                    value = settings.logDataConverter.Revert(value);
+                    break;
+            }
+            return symbol != null ? symbol.FormatPrice(value) : value.ToString(System.Globalization.CultureInfo.CurrentCulture);
+        }
+    }
+
+    /// <summary>Marks the info window's items that head it (the date and time items).</summary>
+    internal interface 난넄
+    {
+    }
+
+    /// <summary>One price level of a volume profile: its price and its volume analysis.</summary>
+    internal sealed class 난났
+    {
+        public 난났(double price, VolumeAnalysisItem item)
+        {
+            this.Price = price;
+            this.Item = item;
+        }
+
+        public double Price { get; }
+        public VolumeAnalysisItem Item { get; }
+    }
+
     /// <summary>Places the info window as the mouse moves: the mouse positions and the move that gives the new bounds and docking.</summary>
     internal interface 난냼
     {
