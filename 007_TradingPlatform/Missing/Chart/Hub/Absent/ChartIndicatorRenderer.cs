@@ -6,6 +6,7 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Plugins;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 
@@ -34,7 +35,7 @@ public static class IndicatorRendererSettingNames
 /// Draws an indicator's visible lines from its buffers through the window's points converter, gives its range to the
 /// window's auto scale and keeps the window it is drawn in.
 /// </summary>
-public class ChartIndicatorRenderer : ChartBaseRenderer
+public class ChartIndicatorRenderer : ChartBaseRenderer, ISetAsDefault
 {
     private readonly Chart chart;
     private bool useInAutoScale = true;
@@ -78,6 +79,20 @@ public class ChartIndicatorRenderer : ChartBaseRenderer
     {
         wrapper = null;
         return indicator?.HistoricalData != null && indicator.HistoricalData.TryGetIndicatorWrapper(indicator, out wrapper);
+    }
+
+    /// <summary>
+    /// Makes the indicator's settings, with this renderer's window group, the defaults of new indicators of its name
+    /// (the chart's AddIndicator reads them back).
+    /// </summary>
+    public void SetAsDefault()
+    {
+        var indicator = this.Indicator;
+        if (indicator == null)
+            return;
+        var settings = indicator.Settings?.Where(s => s.Name != Indicator.WindowSettingName).ToList() ?? new List<SettingItem>();
+        settings.AddRange(this.Settings);
+        Application.Instance.Settings.SetSettingsAsDefault(TemplateType.Indicator, indicator.Name, settings);
     }
 
     /// <summary>Makes the indicator's plate (its legend entry).</summary>
