@@ -1,8 +1,7 @@
 // Absent from the repository: pieces of the cluster (footprint) chart, written from ClusterChartRenderer and the
-// volume profile content settings: a bar's cluster data (the repository's ClusterBarData), a bar's zero prints and
-// unfinished auctions, and the POC extension lines (their settings, which are the content settings' "misc" settings,
-// VolumeProfileMiscSettings of h/charta, and the manager that ends each line at the first later bar that trades
-// through its price).
+// volume profile content settings: a bar's cluster data (the repository's ClusterBarData) and the POC extension lines
+// (their settings, which are the content settings' "misc" settings, VolumeProfileMiscSettings of h/charta, and the
+// manager that ends each line at the first later bar that trades through its price).
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -21,15 +20,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.UtcTimeTicks = utcTimeTicks;
             this.Symbol = symbol;
         }
-    }
-
-    /// <summary>A bar's zero prints (a side with no volume at the bar's top or bottom level) and unfinished auctions (both sides traded at the extreme).</summary>
-    internal sealed class CumulativeImbalancesCounts
-    {
-        public bool TopZero { get; set; }
-        public bool BottomZero { get; set; }
-        public bool HasTopUnfinishedAuction { get; set; }
-        public bool HasBottomUnfinishedAuction { get; set; }
     }
 
     /// <summary>
