@@ -302,7 +302,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.GDI.Tree
 		public List<TreeNode> NewParentList;
 	}
 
-	public class TreeNode : IHaveNodes, IComparable
+	public partial class TreeNode : IHaveNodes, IComparable
 	{
 		static global::System.Drawing.Text.PrivateFontCollection iconFont;
 		
