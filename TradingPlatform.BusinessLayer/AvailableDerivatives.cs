@@ -16,4 +16,7 @@ public enum AvailableDerivatives
     /// <summary>The vendor lists the derivatives itself (044).</summary>
     Custom = 4,
     Strikes = Present,
+    // the symbol lookup's names: not told by the vendor; futures present
+    Unknown = None,
+    Future = Present,
 }

@@ -8,4 +8,7 @@ public enum ConnectionType
     LocalActiveBroker,
     Paper,
     Demo,
+    // the symbol lookup sorts these kinds first
+    Crypto,
+    Forex,
 }

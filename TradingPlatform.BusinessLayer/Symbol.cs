@@ -89,6 +89,7 @@ public partial class Symbol
         this.HistoryType = message.HistoryType;
         this.UpdateOptionDetails(message);
         this.UpdateDetails(message);
+        this.UpdateLookupDetails(message);
         this.TickSize = message.TickSize;
         this.VariableTickList = message.VariableTickList;
         this.HistoryMetadata = message.HistoryMetadata;

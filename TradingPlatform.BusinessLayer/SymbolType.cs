@@ -41,4 +41,10 @@ public enum SymbolType
     Fund = ETF,
     Bond = Bonds,
     Bitcoin = 120,
+    // the symbol lookup's names
+    CryptoFutures = CryptoFuture,
+    Derivative = Futures,
+    Commodity = Commodities,
+    Spread = 130,
+    Bundle,
 }

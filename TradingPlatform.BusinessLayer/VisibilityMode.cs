@@ -25,4 +25,6 @@ public enum VisibilityMode
     Never = Hidden, // the chart tools' settings that are never shown
     HiddenByDefault = Hidden,
     Internal = HiddenInGUI, // kept in settings, not shown
+    HiddenOnClient = HiddenInGUI, // the lookups' favourites and recents: kept in settings, not shown
+    Restricted = HiddenInGUI,
 }

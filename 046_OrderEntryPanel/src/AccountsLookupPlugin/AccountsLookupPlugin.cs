@@ -1,4 +1,5 @@
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
@@ -73,7 +74,7 @@ namespace AccountsLookupPlugin
 
             set
             {
-                Dictionary<string, SettingItem> settings = new SettingsHolder(value);
+                Dictionary<string, SettingItem> settings = (Dictionary<string, SettingItem>)new SettingsHolder(value);
 
                 if (settings.TryGetValue("IsAccountDetailsVisible", out SettingItem isAccountDetails))
                 {
@@ -207,7 +208,7 @@ namespace AccountsLookupPlugin
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, severity: LoggingLevel.Error);
+                Core.Instance.Loggers.Log(ex, level: LoggingLevel.Error);
             }
         }
 
@@ -428,12 +429,12 @@ namespace AccountsLookupPlugin
         {
             base.Localize();
 
-            this.Window.Browser.UpdateHtml("window_title", HtmlAction.SetTextContent, loc._("Close", file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"));
-            this.Window.Browser.UpdateHtml(SEARCH_INPUT_TEXT, HtmlAction.SetPlaceHolder, loc._("Search", file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"));
+            this.Window.Browser.UpdateHtml("window_title", HtmlAction.SetTextContent, loc._("Close", comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"));
+            this.Window.Browser.UpdateHtml(SEARCH_INPUT_TEXT, HtmlAction.SetPlaceHolder, loc._("Search", comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"));
 
-            this.treeCollapseAllButton.Tooltip = loc._("Collapse all", file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs");
-            this.treeExpandHeadNodeButton.Tooltip = loc._("Expand head node", file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs");
-            this.treeExpandFirstChildNodeButton.Tooltip = loc._("Expand first child node", file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs");
+            this.treeCollapseAllButton.Tooltip = loc._("Collapse all", comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs");
+            this.treeExpandHeadNodeButton.Tooltip = loc._("Expand head node", comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs");
+            this.treeExpandFirstChildNodeButton.Tooltip = loc._("Expand first child node", comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs");
         }
 
         public override void Dispose()
@@ -681,7 +682,7 @@ namespace AccountsLookupPlugin
             }
             catch (Exception exc)
             {
-                Core.Instance.Loggers.Log(exc, severity: LoggingLevel.Error);
+                Core.Instance.Loggers.Log(exc, level: LoggingLevel.Error);
             }
 
             foreach (TreeNode node in parentNode.Nodes)
@@ -831,7 +832,7 @@ namespace AccountsLookupPlugin
         {
             return new NativeMenuItem
             {
-                Text = loc._(text, file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"),
+                Text = loc._(text, comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"),
                 Tag = selectedNode,
                 Action = (NativeMenuItem item) =>
                 {
@@ -856,7 +857,7 @@ namespace AccountsLookupPlugin
         {
             return new NativeMenuItem
             {
-                Text = loc._(text, file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"),
+                Text = loc._(text, comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"),
                 Tag = selectedNode,
                 Action = (NativeMenuItem item) =>
                 {
@@ -879,7 +880,7 @@ namespace AccountsLookupPlugin
         {
             return new NativeMenuItem
             {
-                Text = loc._("Add to favorites", file: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"),
+                Text = loc._("Add to favorites", comment: "PresentationLayer\\Plug-ins\\Screens\\AccountsLookupPlugin\\AccountsLookupPlugin.cs"),
                 Tag = node,
                 Action = (NativeMenuItem item) =>
                 {
@@ -952,7 +953,7 @@ namespace AccountsLookupPlugin
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, severity: LoggingLevel.Error);
+                Core.Instance.Loggers.Log(ex, level: LoggingLevel.Error);
             }
         }
 

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.GDI.Tree;
 using System.Threading;
@@ -221,7 +222,7 @@ public abstract class ScriptsLookupPlugin<TScript> : ModulesLookupPlugin<TScript
     private void TreeOnNodeAfterTextClicked(object sender, TreeNodeMouseEventArgs ev)
     {
         var node = ev.Node;
-        if (node is not null && ev.Clicks == 1 && ev.Button is TreeNodeMouseButtons.Right)
+        if (node is not null && ev.Clicks == 1 && ev.Button is NativeMouseButtons.Right)
         {
             // Walks up to the top node because the menu depends on which root (Favorites, Recent
             // or other) holds the clicked node.

@@ -5,9 +5,10 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using TradingPlatform.PresentationLayer.Renderers.GDI.Tree;
 using SymbolsLookupPlugin.ViewControllers;
@@ -788,7 +789,7 @@ namespace SymbolsLookupPlugin
 				symbolsForConnectionTask = symbolsForConnectionTask.Where(s => this.symbolTypeSelectorViewController.SelectedSymbolTypes.Contains(s.SymbolType));
 
 				// certain exchange filtration
-				symbolsForConnectionTask = symbolsForConnectionTask.Where(s => s.Group != null && this.exchangeSelectorViewController.SelectedExchanges.Contains(s.Group.Group) || s.Group == null);
+				symbolsForConnectionTask = symbolsForConnectionTask.Where(s => s.Exchange != null && this.exchangeSelectorViewController.SelectedExchanges.Contains(s.Exchange.ExchangeName) || s.Exchange == null);
 
 				// An exchange level is added only when the selection is not exactly one exchange,
 				// and a type level only when it is not exactly one type, so a single choice
@@ -1081,7 +1082,7 @@ namespace SymbolsLookupPlugin
 			{
 				// Each type node is tagged with its SymbolType so later lookups find and reuse it
 				// instead of creating a duplicate.
-				node = new TreeNode(symbolType.ToString()) { Tag = symbolType, FontImageGlyph = GetSymbolypeNodeGlyph(symbolType), FontImageFont = new Font(Fonts.IconsFont10.FontFamily, 17f), FontImageBrush = new SolidBrush(this.GetSymbolTypeNodeColor(symbolType)) };
+				node = new TreeNode(symbolType.ToString()) { Tag = symbolType, FontImageGlyph = GetSymbolypeNodeGlyph(symbolType), FontImageFont = new Font(Resources.Fonts.IconsFont10.FontFamily, 17f), FontImageBrush = new SolidBrush(this.GetSymbolTypeNodeColor(symbolType)) };
 				parentNode.Nodes.Add(node);
 			}
 
@@ -1109,7 +1110,7 @@ namespace SymbolsLookupPlugin
 
 		private void LookUpTree_NodeAfterTextClicked(object sender, TreeNodeMouseEventArgs ev)
 		{
-			if (ev.Node is SymbolTreeNode node && ev.Clicks == 1 && ev.Button == MouseButtons.Right)
+			if (ev.Node is SymbolTreeNode node && ev.Clicks == 1 && ev.Button == NativeMouseButtons.Right)
 			{
 				// find root node
 				TreeNode topParent = node;

@@ -11,7 +11,7 @@ namespace SymbolsLookupPlugin.ViewControllers
 	/// Filter button over exchanges grouped by name, limited to names offered by the connections
 	/// the supplier returns.
 	/// </summary>
-	public class FilterExchangesButtonViewController : FilterButtonViewController
+	public partial class FilterExchangesButtonViewController : FilterButtonViewController
 	{
 		private Dictionary<string, DependFilterationItem> SelectedExchangesDict;
 

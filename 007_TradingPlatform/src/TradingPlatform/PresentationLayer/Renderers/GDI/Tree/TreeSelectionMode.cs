@@ -5,6 +5,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.GDI.Tree
     /// </summary>
     public enum TreeSelectionMode
     {
-        One, Multi
+        One, Multi,
+        // the lookups' names
+        Single = One, Multiple = Multi, Row = One
     }
 }
