@@ -36,7 +36,8 @@ public class FilterSymbolTypesButtonViewController : FilterButtonViewController
 
         // One entry per enum value is created up front, so indexing by any SymbolType in
         // OnItemCheckedChanged cannot miss; Selected survives repopulation.
-        SelectedSymbolTypesDict = Enum.GetValues(typeof(SymbolType)).Cast<SymbolType>().ToDictionary(x => x, x => new DependFilterationItem());
+        // (Distinct: the core's SymbolType names some values twice.)
+        SelectedSymbolTypesDict = Enum.GetValues(typeof(SymbolType)).Cast<SymbolType>().Distinct().ToDictionary(x => x, x => new DependFilterationItem());
     }
 
     protected override void OnPopulate()
