@@ -22,6 +22,17 @@ public class LookupTestVendor : Vendor
         => [new() { AccountId = "LK-MAIN", AccountName = "Main" }, new() { AccountId = "LK-HEDGE", AccountName = "Hedge" }];
 }
 
+/// <summary>Two strategies for the strategies lookup (the core's registry finds them in the loaded assemblies).</summary>
+public class LookupAlphaStrategy : Strategy
+{
+    public LookupAlphaStrategy() => this.Name = "Lookup alpha";
+}
+
+public class LookupBetaStrategy : Strategy
+{
+    public LookupBetaStrategy() => this.Name = "Lookup beta";
+}
+
 [CollectionDefinition(nameof(LookupPanelsTests), DisableParallelization = true)]
 public class LookupPanelsCollection;
 
@@ -42,9 +53,9 @@ public class LookupPanelsTests : IDisposable
 
     public void Dispose() => this.connection.Disconnect();
 
-    private static List<string> Listed<T>(Plugin panel) where T : BusinessObject
+    private static List<string> Listed<T>(Plugin panel, string treeField = "LookUpTree")
     {
-        var tree = (Tree)panel.GetType().GetField("LookUpTree", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
+        var tree = (Tree)panel.GetType().GetField(treeField, BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.FlattenHierarchy)!.GetValue(panel)!;
         try
         {
             return tree.AllNodes.Where(n => n.Tag is T).Select(n => n.Text).Order().ToList();
@@ -76,5 +87,17 @@ public class LookupPanelsTests : IDisposable
 
         Headless.Raise(panel.Window.Browser, "search_input_text", "oninput", "mai");
         Assert.Equal(["Main"], Listed<Account>(panel));
+    }
+
+    [Fact]
+    public void The_strategies_lookup_lists_the_strategies_and_the_search_narrows_them()
+    {
+        var panel = TablePanelHost.Open<ScriptsLookupPlugin.StrategiesLookupPlugin>("StrategiesLookupPlugin");
+        List<string> Listed() => LookupPanelsTests.Listed<StrategyInfo>(panel, "tree").Where(n => n.StartsWith("Lookup")).ToList();
+
+        Assert.Equal(["Lookup alpha", "Lookup beta"], Listed());
+
+        Headless.Raise(panel.Window.Browser, "indicator_search", "oninput", "BETA");
+        Assert.True(SpinWait.SpinUntil(() => Listed().SequenceEqual(["Lookup beta"]), 5000), string.Join(",", Listed()));
     }
 }
