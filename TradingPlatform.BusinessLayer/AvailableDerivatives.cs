@@ -18,4 +18,7 @@ public enum AvailableDerivatives
     Strikes = Present,
     // names 035's QUAREVIA vendor uses
     Alone = Present,
+    // the symbol lookup's names: not told by the vendor; futures present
+    Unknown = None,
+    Future = Present,
 }

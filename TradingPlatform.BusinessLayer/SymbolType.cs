@@ -44,4 +44,10 @@ public enum SymbolType
     // names 035's QUAREVIA vendor uses
     Warrant = Warrants,
     Null = Unknown,
+    // the symbol lookup's names
+    CryptoFutures = CryptoFuture,
+    Derivative = Futures,
+    Commodity = Commodities,
+    Spread = 130,
+    Bundle,
 }

@@ -28,4 +28,6 @@ public enum VisibilityMode
     // the name 035's QUAREVIA vendor gives its one-time password setting (asked for at sign-in, not shown)
     ExternalLimited = HiddenInGUI,
     NotVisibleInPluginSetting = HiddenInGUI, // the orders panel's name: kept in settings, not shown (h/orders)
+    HiddenOnClient = HiddenInGUI, // the lookups' favourites and recents: kept in settings, not shown
+    Restricted = HiddenInGUI,
 }
