@@ -213,6 +213,11 @@ public enum DrawingType
     WhaleSplash,
     WingdingDown,
     WingdingUp,
+    // the chart tools' names (007 Renderers/Chart: ABC pattern, zig-zag, pitchfork)
+    ABS_ZIG_ZAG,
+    ABS_ABC_PATERN,
+    ANGULAR_LINE,
+    RAIL_FAST_LINE,
 
     NONE = None,
 }

@@ -291,7 +291,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Gets type of the tool.
         /// </summary>
         /// <value>The type of the tool.</value>
-        public override DrawingType Type => DrawingType.AlertHorizontalLine;
+        public const DrawingType DrawingID = DrawingType.AlertHorizontalLine;
+
+        public override DrawingType Type => DrawingID;
 
         /// <summary>
         /// Gets a value indicating whether the alert monitor processing is in progress now.

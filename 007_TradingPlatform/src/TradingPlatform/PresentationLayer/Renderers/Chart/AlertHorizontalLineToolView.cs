@@ -120,7 +120,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
     /// A click on the icon only toggles the alert and consumes the event, so the base class never
     /// starts a select or a drag.
     /// </summary>
-    internal override void WClick(ChartMouseNativeEventArgs e)
+    internal override void HandleMouseDown(ChartMouseNativeEventArgs e)
     {
         if (this._switchEnabledRectangle.Contains(e.Location))
         {
@@ -130,7 +130,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         }
         else
         {
-            base.WClick(e);
+            base.HandleMouseDown(e);
         }
     }
 
@@ -154,7 +154,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         return !this._switchEnabledRectangle.Contains(e.X, e.Y) && base.AllowProcessDoubleClick(e);
     }
 
-    internal override NativeCursors GetNativeCursorType(ChartMouseNativeEventArgs e)
+    internal override NativeCursors GetCursor(ChartMouseNativeEventArgs e)
     {
         if (!this.Locked && e.Window != null)
         {

@@ -37,7 +37,9 @@ public class AlertVerticalLineDataCacheTool : VerticalLineDataCacheTool
 
   public Color LineColor { get; private set; }
 
-  public override DrawingType Type => (DrawingType) 64 /*0x40*/;
+  public const DrawingType DrawingID = DrawingType.AlertVerticalLine;
+
+  public override DrawingType Type => DrawingID;
 
   public AlertVerticalLineDataCacheTool()
   {

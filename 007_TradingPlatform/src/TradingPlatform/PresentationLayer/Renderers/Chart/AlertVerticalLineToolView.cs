@@ -149,7 +149,7 @@ public class AlertVerticalLineToolView : VerticalLineToolView
     /// A click on the icon only toggles the alert and consumes the event. Other clicks go to the
     /// base class.
     /// </summary>
-    internal override void WClick(ChartMouseNativeEventArgs e)
+    internal override void HandleMouseDown(ChartMouseNativeEventArgs e)
     {
         if (this._switchEnabledRectangle.Contains(e.Location))
         {
@@ -159,7 +159,7 @@ public class AlertVerticalLineToolView : VerticalLineToolView
         }
         else
         {
-            base.WClick(e);
+            base.HandleMouseDown(e);
         }
     }
 
@@ -183,7 +183,7 @@ public class AlertVerticalLineToolView : VerticalLineToolView
         return !this._switchEnabledRectangle.Contains(e.X, e.Y) && base.AllowProcessDoubleClick(e);
     }
 
-    internal override NativeCursors GetNativeCursorType(ChartMouseNativeEventArgs e)
+    internal override NativeCursors GetCursor(ChartMouseNativeEventArgs e)
     {
         if (!this.Locked && e.Window != null)
         {

@@ -93,9 +93,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             base.DrawPoint(gr, ww, this.endPoint.X, this.endPoint.Y, false);
         }
 
-        internal override void 냶(ChartMouseNativeEventArgs args)
+        internal override void HandleMouseDown(ChartMouseNativeEventArgs args)
         {
-            base.냶(args);
+            base.HandleMouseDown(args);
             // The end point handle is a 6x6 box centred on the end point; a press inside it starts
             // end-point dragging.
             if (new Rectangle(this.endPoint.X - 3, this.endPoint.Y - 3, 6, 6).Contains(args.Location))

@@ -108,7 +108,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Recomputes the arc samples and the middle point, then writes them back into the tool's
         /// data points.
         /// </summary>
-        internal override void 낿(ChartWindow window, int pointIndex, ChartCashItemSeries cashItemSeries = null)
+        internal override void UpdateAdditionalPoints(ChartWindow window, int pointIndex, ChartCashItemSeries cashItemSeries = null)
         {
             try
             {

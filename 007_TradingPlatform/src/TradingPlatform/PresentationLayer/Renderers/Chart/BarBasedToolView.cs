@@ -185,11 +185,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Mouse handlers are left empty to override the base point handling.
         /// </summary>
-        internal override void 넌(ChartMouseNativeEventArgs args)
+        internal override void HandleMouseUp(ChartMouseNativeEventArgs args)
         {
         }
 
-        internal override void 냶(ChartMouseNativeEventArgs args)
+        internal override void HandleMouseDown(ChartMouseNativeEventArgs args)
         {
         }
     }

@@ -24,7 +24,6 @@ using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using Application = TradingPlatform.PresentationLayer.Plugins.Application;
 using Color = System.Drawing.Color;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Drawings;
-using TradingPlatform.PresentationLayer.Renderers.Chart.Indicator;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Events;
 using static TradingPlatform.PresentationLayer.Plugins.Resources;
 

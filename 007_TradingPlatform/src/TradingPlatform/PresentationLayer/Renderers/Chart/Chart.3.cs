@@ -13,7 +13,7 @@ using TradingPlatform.BusinessLayer.OptionCalculator;
 using TradingPlatform.BusinessLayer.CashDataUtils.EsdCshHstDataMaker;
 using TradingPlatform.BusinessLayer.MarketData;
 using TradingPlatform.BusinessLayer.Native;
-using TradingPlatform.BusinessLayer.Quote;
+using static TradingPlatform.BusinessLayer.Quote;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.Extensions;
 using TradingPlatform.PresentationLayer.Plugins;

@@ -8,13 +8,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Chart;
     using TradingPlatform.BusinessLayer.Native;
-    using TradingPlatform.PresentationLayer.Graphics.RenderingEngine.Core.Rendering;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.View;
     using TradingPlatform.BusinessLayer.Chart.RecoveryData;
     using System.Threading.Tasks;
     using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
-    using Renderers.Chart;
     using TradingPlatform.PresentationLayer.Plugins.Services;
 
     public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrosshairable, IMvcView<ModelDataType>, BusinessLayer.Chart.IChart

@@ -35,7 +35,6 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.
 using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeType;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingPlatform.PresentationLayer.Utils;
-using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 using Timer = System.Timers.Timer;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

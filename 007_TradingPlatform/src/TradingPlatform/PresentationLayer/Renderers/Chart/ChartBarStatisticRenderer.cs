@@ -763,9 +763,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 		/// <exclude />
 		// ReSharper disable once UnusedMember.Global
-		internal override string GetHoverText(ChartMouseNativeEventArgs e)
+		internal override string GetToolTip(ChartMouseNativeEventArgs e)
 		{
-			return base.GetHoverText(e);
+			return base.GetToolTip(e);
 		}
 
 		/// <exclude />
@@ -1092,7 +1092,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 		}
 
 		/// <exclude />
-		internal override void SetLastVisibility(bool visibility)
+		internal override void OnVisibleChange(bool visibility)
 		{
 			// Visibility changes go through the chart's command processor rather than setting
 			// Visible directly.

@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
-using TradingPlatform.PresentationLayer.Renderers.Chart.Utils;
+using static TradingPlatform.PresentationLayer.Renderers.Chart.Utils;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

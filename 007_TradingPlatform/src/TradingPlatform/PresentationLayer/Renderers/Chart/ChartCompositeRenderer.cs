@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.Drawing;
 
 using TradingPlatform.PresentationLayer.Plugins;
-using TradingPlatform.PresentationLayer.Renderers.Chart.Utils;
+using static TradingPlatform.PresentationLayer.Renderers.Chart.Utils;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

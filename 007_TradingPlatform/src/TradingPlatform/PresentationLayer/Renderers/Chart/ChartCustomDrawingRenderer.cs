@@ -14,12 +14,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Chart.
         /// </summary>
-        Plugins.Chart _chart;
+        Chart _chart;
         /// <summary>
         /// Creates Renderer instance.
         /// </summary>
         /// <param name="chart">chart to draw on</param>
-        public ChartCustomDrawingRenderer(Plugins.Chart chart)
+        public ChartCustomDrawingRenderer(Chart chart)
         {
             _chart = chart;
 

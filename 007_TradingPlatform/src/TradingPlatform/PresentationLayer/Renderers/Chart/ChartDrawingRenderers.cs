@@ -51,7 +51,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 	public class ChartIndicatorStorageRenderer : ChartBaseRenderer
 	{
-		private TradingPlatform.PresentationLayer.Chart chart;
+		private Chart chart;
 
 		private bool mainWindow;
 		private ChartWindow currentWindow;
@@ -86,7 +86,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 		public System.Collections.Generic.List<ChartIndicatorRenderer> Indicators = new System.Collections.Generic.List<ChartIndicatorRenderer>();
 
-		public ChartIndicatorStorageRenderer(TradingPlatform.PresentationLayer.Chart chart,
+		public ChartIndicatorStorageRenderer(Chart chart,
 			bool mainWindow = false)
 		{
 			this.chart = chart;

@@ -62,7 +62,7 @@ public class ChartLeftProfileRenderer : ChartSideProfileRenderer
         return rectangle.Right;
     }
 
-    internal override void SetProfileVisibilityInHistory(bool isVisible)
+    internal override void OnVisibleChange(bool isVisible)
     {
         this.chart.CommandProcessor.ExecuteCommand(new Commands.VolumeAnalysis.SetLeftProfileVisibilityChartCommand(this.chart, isVisible));
     }

@@ -8,7 +8,6 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
-using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 

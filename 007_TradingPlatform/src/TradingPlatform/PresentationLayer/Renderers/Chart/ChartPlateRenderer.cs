@@ -162,7 +162,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			indicatorPlates.OnThemeChanged();
 		}
 
-		internal override string 낿(ChartMouseNativeEventArgs e)
+		internal override string GetToolTip(ChartMouseNativeEventArgs e)
 		{
 			if (!Visible)
 			{

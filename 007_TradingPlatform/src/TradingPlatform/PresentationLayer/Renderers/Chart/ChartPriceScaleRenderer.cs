@@ -1013,10 +1013,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             return prefWidth;
         }
 
-        internal override NativeCursors 낒(TradingPlatform.BusinessLayer.Chart.ChartMouseNativeEventArgs a)
+        internal override NativeCursors GetCursor(TradingPlatform.BusinessLayer.Chart.ChartMouseNativeEventArgs a)
         {
             if (Window.Collapsed)
-                return base.낒(a);
+                return base.GetCursor(a);
 
             if (dragState == 너.너냉.낒낰냕)
             {
@@ -1032,7 +1032,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             return NativeCursors.None;
         }
 
-        internal override string? 낿(TradingPlatform.BusinessLayer.Chart.ChartMouseNativeEventArgs a)
+        internal override string? GetToolTip(TradingPlatform.BusinessLayer.Chart.ChartMouseNativeEventArgs a)
         {
             if (Window.Collapsed || Chart == null)
                 return null;

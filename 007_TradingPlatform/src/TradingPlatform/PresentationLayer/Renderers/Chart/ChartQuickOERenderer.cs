@@ -422,7 +422,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     /// <summary>
     /// Move cursor over the header and the default arrow over the rest of the panel.
     /// </summary>
-    internal override NativeCursors 낒(ChartMouseNativeEventArgs a)
+    internal override NativeCursors GetCursor(ChartMouseNativeEventArgs a)
     {
         if (_headerZone.낒냎냷.Contains(((NativeMouseEventArgs)a).Location))
         {
@@ -432,7 +432,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
         {
             return NativeCursors.Default;
         }
-        return base.낒(a);
+        return base.GetCursor(a);
     }
 
     public override bool ProcessMouseUp(ChartMouseNativeEventArgs e)

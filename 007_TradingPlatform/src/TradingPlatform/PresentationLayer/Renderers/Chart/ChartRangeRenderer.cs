@@ -265,25 +265,25 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.DrawLine(this.settings.DateRange[1], gr, window);
         }
 
-        internal override string 낿(ChartMouseNativeEventArgs a)
+        internal override string GetToolTip(ChartMouseNativeEventArgs a)
         {
             if (a.Window == null)
             {
-                return base.낿(a);
+                return base.GetToolTip(a);
             }
             if (!a.Window.IsMainWindow)
             {
-                return base.낿(a);
+                return base.GetToolTip(a);
             }
             if (!this.Visible)
             {
-                return base.낿(a);
+                return base.GetToolTip(a);
             }
             if (this.draggedIndex == -1)
             {
                 if (this.GetStickIndexAt(a) == -1)
                 {
-                    return base.낿(a);
+                    return base.GetToolTip(a);
                 }
             }
             // The tooltip is only shown for a collapser; its text depends on whether the labels
@@ -297,7 +297,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         : loc.@_(g.qf.냤냱(), null, g.qf.냤냠());
                 }
             }
-            return base.낿(a);
+            return base.GetToolTip(a);
         }
 
         protected virtual bool DrawName(DateRangeStick stick)

@@ -73,7 +73,7 @@ public class ChartRightProfileRenderer : ChartSideProfileRenderer
         return rectangle.Left;
     }
 
-    internal override void SetProfileVisibilityInHistory(bool isVisible)
+    internal override void OnVisibleChange(bool isVisible)
     {
         this.chart.CommandProcessor.ExecuteCommand(new Commands.VolumeAnalysis.SetRightProfileVisibilityChartCommand(this.chart, isVisible));
     }

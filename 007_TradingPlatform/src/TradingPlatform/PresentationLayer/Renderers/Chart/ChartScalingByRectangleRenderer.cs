@@ -113,7 +113,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.endPoint = Point.Empty;
         }
 
-        internal override NativeCursors 낒(ChartMouseNativeEventArgs a)
+        internal override NativeCursors GetCursor(ChartMouseNativeEventArgs a)
         {
             if (this.Active && a.Window != null && a.Window.ClientRectangle.Contains(a.Location))
             {

@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Chart.
         /// </summary>
-        Plugins.Chart m_chart;
+        Chart m_chart;
         /// <summary>
         /// Select area.
         /// </summary>
@@ -44,7 +44,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Creates instance of ChartSelectionRenderer class
         /// </summary>
         /// <param name="chart">chart.</param>
-        public ChartSelectionRenderer(Plugins.Chart chart)
+        public ChartSelectionRenderer(Chart chart)
         {
             this.m_chart = chart;
             this.m_area = Rectangle.Empty;

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Session.Interval;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnalysis;
@@ -171,7 +170,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 HistogramSettings.Settings = value;
             }
         }
-        internal override void UpdateVisibility(bool value)
+        internal override void OnVisibleChange(bool value)
         {
             chart.CommandProcessor.ExecuteCommand(new SetTimeHistogramVisibilityChartCommand(chart,value));
         }

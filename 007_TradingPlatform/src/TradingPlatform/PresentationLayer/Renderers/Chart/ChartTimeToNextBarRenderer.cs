@@ -214,13 +214,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             return base.ProcessMouseDoubleClick(e);
         }
 
-        internal override NativeCursors GetCursorType(ChartMouseNativeEventArgs e)
+        internal override NativeCursors GetCursor(ChartMouseNativeEventArgs e)
         {
             if (this.textRecangle.Contains(e.Location))
             {
                 return NativeCursors.SizeAll;
             }
-            return base.GetCursorType(e);
+            return base.GetCursor(e);
         }
 
         public override IList<SettingItem> Settings

@@ -1666,24 +1666,24 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
     /// <summary>
     /// The cursor comes from the hovered trading tool, or is none.
     /// </summary>
-    internal override NativeCursors GetToolsCursor(ChartMouseNativeEventArgs e)
+    internal override NativeCursors GetCursor(ChartMouseNativeEventArgs e)
     {
         // Not before data exists.
         if (!Chart.HasCorrectData)
             return NativeCursors.None;
         // Tool cursor.
         if (HoverTool is TradingToolViewBase tradingTool)
-            return tradingTool.GetToolsCursor(e);
+            return tradingTool.GetCursor(e);
         return NativeCursors.None;
     }
     /// <summary>
     /// The tooltip comes from the hovered trading tool, or is null.
     /// </summary>
-    internal override string GetTooltipText(ChartMouseNativeEventArgs e)
+    internal override string GetToolTip(ChartMouseNativeEventArgs e)
     {
         // Tool tooltip.
         if (HoverTool is TradingToolViewBase tradingTool)
-            return tradingTool.GetTooltipText(e);
+            return tradingTool.GetToolTipText(e);
         return null;
     }
     /// <summary>

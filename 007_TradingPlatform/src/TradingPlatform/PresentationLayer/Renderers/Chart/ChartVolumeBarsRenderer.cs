@@ -7,7 +7,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
-using LineOptions = TradingPlatform.BusinessLayer.Utils.LineOptions;
+using LineOptions = TradingPlatform.BusinessLayer.LineOptions;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -31,7 +31,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private Pen maLinePen;
         private Font valueFont;
         private SolidBrush solidTextBrush;
-        private Utils.ColorStyleWidth mALine;
+        private BusinessLayer.Utils.ColorStyleWidth mALine;
         private bool calculateMA;
         private bool _loaded;
         public override bool Visible
@@ -176,7 +176,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
         }
 
-        internal Utils.ColorStyleWidth MovingAverageLine
+        internal BusinessLayer.Utils.ColorStyleWidth MovingAverageLine
         {
             get
             {

@@ -610,7 +610,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Sets the visibility using command.
         /// </summary>
-        internal override void SetVisibilityUsingCommand(bool visibility)
+        internal override void OnVisibleChange(bool visibility)
         {
             this.ChartCommand.Visibility = visibility;
             // Visibility changes go through a cloned command run by the chart's command processor

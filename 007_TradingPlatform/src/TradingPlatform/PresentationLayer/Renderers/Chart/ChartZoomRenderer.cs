@@ -170,7 +170,7 @@ public class ChartZoomRenderer : ChartBaseRenderer
 		this.zoomOutButton?.ApplyTheme();
 	}
 
-	internal override string 낿(ChartMouseNativeEventArgs a)
+	internal override string GetToolTip(ChartMouseNativeEventArgs a)
 	{
 		if (!Visible)
 		{

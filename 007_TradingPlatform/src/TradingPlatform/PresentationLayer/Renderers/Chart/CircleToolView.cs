@@ -73,7 +73,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawCurve(gr, dataCacheTool.PenHalo, points, ww.ClientRectangle);
         }
 
-        internal override void CreateNewPoint(ChartWindow window, int x, ChartCashItemSeries cashItemSeries = null)
+        internal override void UpdateAdditionalPoints(ChartWindow window, int x, ChartCashItemSeries cashItemSeries = null)
         {
             try
             {

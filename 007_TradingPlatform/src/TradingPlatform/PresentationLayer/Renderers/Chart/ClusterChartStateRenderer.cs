@@ -13,7 +13,7 @@ public class ClusterChartStateRenderer : ChartToBeginRenderer
 {
 	private ICheckable clusterViewCommand;
 
-	public ClusterChartStateRenderer(BusinessLayer.Chart chart)
+	public ClusterChartStateRenderer(Chart chart)
 		: base(chart)
 	{
 	}
@@ -40,7 +40,7 @@ public class ClusterChartStateRenderer : ChartToBeginRenderer
 		난.난낸.낿(gr, tobeginRect, 9, (this.clusterViewCommand.IsActive ? "Disable Cluster POC View" : "Enable Cluster POC View"), backBrush, color, border, rounding: false, stringFormat, Fonts.ChartIconsFont12, rectContainsAdjustment: false, shouldDrawText: false, 2);
 	}
 
-	protected override bool IsAllowedForCurrentChartType(BusinessLayer.Chart chart)
+	protected override bool IsAllowedForCurrentChartType(Chart chart)
 	{
 		return chart.VolumeAnalysisRenderersSet.ClusterVisible;
 	}

@@ -23,7 +23,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             Width = 2;
             // The same default colour is used for fill and border until the theme changes.
             Color = Color.FromArgb(7, 130, 160);
-            InitBrushesAndPens(Color, Color.FromArgb(7, 130, 160));
+            SetTextAreaColors(Color, Color.FromArgb(7, 130, 160));
             InitPoints(2);
         }
 
@@ -31,7 +31,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Replaces both brush and pen on every call, so repeated calls keep only the latest
         /// colours.
         /// </summary>
-        internal override void InitBrushesAndPens(Color backgroundColor, Color borderColor)
+        internal override void SetTextAreaColors(Color backgroundColor, Color borderColor)
         {
             BackGroundBrush = new SolidBrush(backgroundColor);
             BorderPen = new Pen(borderColor);
@@ -95,7 +95,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             base.ThemeChanged(applyToTable);
             Color = Application.Instance.Themes.SelectedTheme.AccentColor;
-            InitBrushesAndPens(Color, Application.Instance.Themes.SelectedTheme.AccentColor);
+            SetTextAreaColors(Color, Application.Instance.Themes.SelectedTheme.AccentColor);
         }
     }
 }

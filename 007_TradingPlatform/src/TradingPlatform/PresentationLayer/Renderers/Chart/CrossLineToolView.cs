@@ -100,9 +100,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             _needUpdateUtcTime = true;
         }
 
-        internal override void CreateNewPoint(ChartWindow window, int x, ChartCashItemSeries cashItemSeries = null)
+        internal override void UpdateAdditionalPoints(ChartWindow window, int x, ChartCashItemSeries cashItemSeries = null)
         {
-            base.CreateNewPoint(window, x, cashItemSeries);
+            base.UpdateAdditionalPoints(window, x, cashItemSeries);
             _needUpdateUtcTime = true;
         }
 

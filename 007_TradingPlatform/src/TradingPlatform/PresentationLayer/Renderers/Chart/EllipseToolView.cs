@@ -129,7 +129,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <param name="ww"></param>
         /// <param name="pointNo"></param>
         /// <param name="cashItemSeries"></param>
-        internal override void RecalculateAxisPoints(ChartWindow ww, int pointNo, ChartCashItemSeries cashItemSeries = null)
+        internal override void UpdateAdditionalPoints(ChartWindow ww, int pointNo, ChartCashItemSeries cashItemSeries = null)
         {
             try
             {

@@ -3,7 +3,6 @@ using System.Drawing;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Utils;
-using TradingPlatform.PresentationLayer.Chart;
 using TradingPlatform.PresentationLayer.Renderers.Chart.ToolsView;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

@@ -4,7 +4,6 @@ using System.Drawing;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;
-using TradingPlatform.PresentationLayer.Chart;
 using TradingPlatform.PresentationLayer.Renderers.Chart.ToolsView;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
@@ -108,7 +107,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Spiral points are stored as tool points from index 2 on, past the two anchors; extra
         /// points beyond the array length are dropped.
         /// </summary>
-        internal override void RecalculateAdditionalPoints(ChartWindow ww, int idx, ChartCashItemSeries series = null)
+        internal override void UpdateAdditionalPoints(ChartWindow ww, int idx, ChartCashItemSeries series = null)
         {
             // Find global screenPoints coordinates
             UpdateScreenPointsALL(ww, series, true);

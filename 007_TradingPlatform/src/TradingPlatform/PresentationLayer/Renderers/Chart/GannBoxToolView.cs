@@ -274,7 +274,7 @@ public class GannBoxToolView : ToolView
     /// Dragging a derived corner moves the shared coordinates of anchors 0 and 1, keeping the box
     /// rectangular.
     /// </summary>
-    internal override void ProcessPointMove(ChartWindow window, int pointIndex, ChartCashItemSeries series = null)
+    internal override void UpdateAdditionalPoints(ChartWindow window, int pointIndex, ChartCashItemSeries series = null)
     {
         switch (pointIndex)
         {

@@ -51,9 +51,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// </summary>
     public class ChartMultilineScaler : IChartScaler, IDisposable
     {
-        private System.Collections.Generic.List<BusinessLayer.ChartBaseSeries> series;
+        private System.Collections.Generic.List<ChartBaseSeries> series;
 
-        public ChartMultilineScaler(System.Collections.Generic.List<BusinessLayer.ChartBaseSeries> series)
+        public ChartMultilineScaler(System.Collections.Generic.List<ChartBaseSeries> series)
         {
             this.series = series;
         }

@@ -9,8 +9,6 @@ using TradingPlatform.BusinessLayer.ConverterBuilder;
 using TradingPlatform.BusinessLayer.Service.UI;
 using TradingPlatform.BusinessLayer.StudyModel;
 using TradingPlatform.BusinessLayer.Utils;
-using TradingPlatform.PresentationLayer.Graphics;
-using TradingPlatform.PresentationLayer.Graphics.Aggregation;
 using TradingPlatform.PresentationLayer.Plugins;
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -160,9 +158,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Adds bulk show/hide toggles for extension and base levels. Every level must be a
         /// IxvevioFibonacciLevelOptions, or the casts throw.
         /// </summary>
-        internal override NativeContextMenu GetContextMenu(NativeContextMenu menu)
+        internal override NativeContextMenu BuildContextMenu(NativeContextMenu menu)
         {
-            NativeContextMenu contextMenu = base.GetContextMenu(menu);
+            NativeContextMenu contextMenu = base.BuildContextMenu(menu);
             contextMenu.Items.Add(new NativeMenuSeparator());
             // Each item is enabled only when at least one level would change. The levels are
             // copied with ToList before ForEach because the collection is only enumerable.

@@ -155,11 +155,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				dataCacheTool.ForceUpdateAdditionalPoints = false;
 				// Index -1 is passed so the derived third point is recomputed in full after a
 				// forced refresh.
-				UpdateScreenPoints(ww, -1, null);
+				UpdateAdditionalPoints(ww, -1, null);
 			}
 		}
 
-		internal override void UpdateScreenPoints(ChartWindow ww, int selectedScreenPoint, ChartCashItemSeries cashItemSeries = null)
+		internal override void UpdateAdditionalPoints(ChartWindow ww, int selectedScreenPoint, ChartCashItemSeries cashItemSeries = null)
 		{
 		    try
 		    {

@@ -215,7 +215,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             };
         }
 
-        internal override NativeContextMenu CreateContextMenu(NativeContextMenu contextMenu)
+        internal override NativeContextMenu BuildContextMenu(NativeContextMenu contextMenu)
         {
             contextMenu.Items.Add(new NativeMenuItem
             {

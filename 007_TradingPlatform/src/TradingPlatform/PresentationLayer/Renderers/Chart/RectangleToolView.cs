@@ -391,7 +391,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// coordinates, and an edge node moves one. Nodes 0 and 1 are stored corners already, so
         /// they need no change.
         /// </summary>
-        internal override void 낿(ChartWindow owner, int nodeNumber, ChartCashItemSeries cashSettings = null)
+        internal override void UpdateAdditionalPoints(ChartWindow owner, int nodeNumber, ChartCashItemSeries cashSettings = null)
         {
             switch (nodeNumber)
             {

@@ -75,7 +75,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // The fill colour follows the theme's secondary background at creation time only. A
             // later change of theme does not update notes that already exist.
-            SetColors(Application.Instance.Themes.SelectedTheme.SecondaryBackColor, Color.White);
+            SetTextAreaColors(Application.Instance.Themes.SelectedTheme.SecondaryBackColor, Color.White);
         }
 
         public override IList<SettingItem> Settings
@@ -165,7 +165,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 if (settings.TryGetValue(Constants.TextColors, out var colors))
                 {
                     var pair = (PairColor)colors.Value;
-                    SetColors(pair.Color1, pair.Color2);
+                    SetTextAreaColors(pair.Color1, pair.Color2);
                 }
                 if (settings.TryGetValue(Constants.COLOR, out var clr))
                     this.Color = (Color)clr.Value;
@@ -175,7 +175,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// A new brush is created on every call, and the previous brush is not disposed here.
         /// </summary>
-        internal override void SetColors(Color fill, Color text)
+        internal override void SetTextAreaColors(Color fill, Color text)
         {
             this.BackGroundBrush = new SolidBrush(fill);
             this.FontColor = text;

@@ -277,7 +277,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 IList<SettingItem> settings = base.Settings;
                 SettingItemSeparatorGroup separatorGroup = new SettingItemSeparatorGroup(string.Empty, 10);
 
-                // The base on/off switch is hidden because visibility is driven by ApplyVisibility
+                // The base on/off switch is hidden because visibility is driven by OnVisibleChange
                 // and the chart command.
                 if (settings.GetItemByName(StringTable.BaseSwitcherSettingName()) is SettingItemBooleanSwitcher switcher)
                     switcher.VisibilityMode = VisibilityMode.Hidden;
@@ -469,7 +469,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 SettingItem visibilityItem = groupSettings.GetItemByName(StringTable.VisibilitySettingName());
                 if (visibilityItem != null)
-                    ApplyVisibility((bool)visibilityItem.Value);
+                    OnVisibleChange((bool)visibilityItem.Value);
 
                 if (groupSettings.GetItemByName(StringTable.SessionTemplateSettingName())?.Value is SelectItem sessionItem)
                     CustomSessionTemplate = Core.Instance.CustomSessions[sessionItem.Value?.ToString()];
@@ -1106,7 +1106,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Visibility goes through a cloned chart command executed by the processor, not by setting
         /// Visible directly.
         /// </summary>
-        internal override void ApplyVisibility(bool visible)
+        internal override void OnVisibleChange(bool visible)
         {
             ChartCommand.Visibility = visible;
             chart.CommandProcessor.ExecuteCommand(ChartCommand.Clone() as IChartCommand);

@@ -217,7 +217,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             SlTpPlatebrush = new SolidBrush(Color.FromArgb(83, 92, 101));
         }
 
-        internal override void ProcessSelectionStateChanged(SelectionState state)
+        internal override void OnSelectionStateChanged(SelectionState state)
         {
         }
 
@@ -288,7 +288,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             return false;
         }
         /// <inheritdoc cref="ToolView.ProcessMouseMove"/>
-        internal override void ProcessMouseMove(ChartMouseNativeEventArgs e)
+        internal override void HandleMouseMove(ChartMouseNativeEventArgs e)
         {
             // A redraw is requested only when the hovered part changes, not on every mouse move.
             ToolSelectionType oldSelectionType = GetCurrentSelection(e.Location.X, e.Location.Y);
@@ -299,7 +299,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
         }
 
-        internal override void ProcessMouseDown(ChartMouseNativeEventArgs e)
+        internal override void HandleMouseDown(ChartMouseNativeEventArgs e)
         {
             // A press refreshes the hovered part in the same way as a move.
             ToolSelectionType oldSelectionType = GetCurrentSelection(e.Location.X, e.Location.Y);
@@ -309,7 +309,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 e.NeedRedraw = true;
             }
         }
-        internal override void ProcessMouseUp(ChartMouseNativeEventArgs e)
+        internal override void HandleMouseUp(ChartMouseNativeEventArgs e)
         {
             // Releasing the button always clears the hover, and a redraw is requested only if
             // something was highlighted.

@@ -19,7 +19,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
         }
 
-        internal override PointF 냬()
+        internal override PointF GetSymbolLocation()
         {
             // Centres the symbol horizontally and places it just below the anchor, offset by a
             // tenth of its height.

@@ -4,7 +4,7 @@ using System.Drawing;
 
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
-using LineOptions = TradingPlatform.BusinessLayer.Utils.LineOptions;
+using LineOptions = TradingPlatform.BusinessLayer.LineOptions;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

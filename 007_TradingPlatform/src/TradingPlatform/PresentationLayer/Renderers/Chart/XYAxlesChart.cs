@@ -2,7 +2,6 @@ using System.Drawing;
 using System.Drawing.Drawing2D;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
-using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -17,7 +17,7 @@ public class VolumeProfileRendererData
     public int XScale { get; set; }
     public int FixedPriceRectangeHeight { get; set; }
 
-    public Chart? Chart { get; set; }
+    public TradingPlatform.PresentationLayer.Renderers.Chart.Chart? Chart { get; set; }
     public int CustomStep { get; set; }
     public double? CustomSymbolTickSize { get; set; }
     public ProfileIntersectionInfo? ProfileIntersectionInfo { get; set; }
