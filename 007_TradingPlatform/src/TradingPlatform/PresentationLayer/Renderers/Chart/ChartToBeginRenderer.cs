@@ -3,6 +3,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     using System.Collections.Generic;
     using System.Drawing;
     using BusinessLayer;
+    using BusinessLayer.Chart;
     using Commands.General;
     using Plugins;
 

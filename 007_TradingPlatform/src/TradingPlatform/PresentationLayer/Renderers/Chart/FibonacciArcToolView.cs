@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// Draws one arc per Fibonacci level centred on the second anchor, with a radius equal to the
     /// anchor distance scaled by the level percentage, plus one caption per level.
     /// </summary>
-    public class FibonacciArcToolView : ToolViews.BaseCurveToolView
+    public class FibonacciArcToolView : BaseCurveToolView
     {
 
         public override string Title => "Fibonacci Arc";

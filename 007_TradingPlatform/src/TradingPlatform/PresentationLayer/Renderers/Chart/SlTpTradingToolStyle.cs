@@ -8,6 +8,7 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 using static TradingPlatform.BusinessLayer.SelectItemExtensions;
 using static TradingPlatform.BusinessLayer.SettingItemExtensions;
+using TradingPlatform.PresentationLayer.Plugins;
 using Application = TradingPlatform.PresentationLayer.Plugins.Application;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

@@ -1,4 +1,3 @@
-using Plugin;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;

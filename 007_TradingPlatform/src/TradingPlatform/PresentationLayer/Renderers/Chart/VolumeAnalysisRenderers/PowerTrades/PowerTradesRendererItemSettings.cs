@@ -13,7 +13,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
     /// <summary>
     /// For storing power trades' rendering settings
     /// </summary>
-    public class PowerTradesRendererItemSettings :
+    public partial class PowerTradesRendererItemSettings :
         IPowerTradesBaseSettings,
         ICustomizable,
         ISaveAsTemplate,

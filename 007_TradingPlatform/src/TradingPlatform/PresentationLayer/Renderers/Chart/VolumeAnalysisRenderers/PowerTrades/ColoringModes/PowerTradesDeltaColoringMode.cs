@@ -1,3 +1,4 @@
+using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.BusinessLayer.Utils.Sounds;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades.ColoringModes;
@@ -179,7 +180,7 @@ internal class PowerTradesDeltaColoringMode : IPowerTradesColoringMode, ICustomi
 
     #endregion
 
-    public (Pen Pen, Brush Brush) GetStyle(PowerTradesArea area)
+    public (Pen, Brush) GetStyle(PowerTradesArea area)
     {
         // Selection wins over delta, so a selected area is always drawn in the highlight style.
         if(area.IsSelected)
