@@ -22,7 +22,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
         /// runs, so these fields are non-null once construction ends.
         /// </summary>
         private ButtonController glyphButtonController;
-        private ToggleButtonController trailingStopButtonController;
+        private ChangableToggleButtonController trailingStopButtonController;
         private TextRectangleController textController;
         private TextRectangleController textController2;
         private TextRectangleController textController3;
@@ -194,7 +194,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 
             glyphButtonController = new ButtonController();
 
-            trailingStopButtonController = new ToggleButtonController();
+            trailingStopButtonController = new ChangableToggleButtonController();
             // Needs trailingStopButtonController to exist already; the base constructor has
             // created priceController by this point.
             UpdateControlsVisibility();
