@@ -12,7 +12,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 {
-    public sealed class TPOChart : Renderers.Chart.Chart
+    public sealed class TPOChart : Chart
     {
         private TPOChartSettings tpochartsettings;
 

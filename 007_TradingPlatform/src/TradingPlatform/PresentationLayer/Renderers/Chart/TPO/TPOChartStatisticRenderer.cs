@@ -1243,7 +1243,7 @@ public class TPOChartStatisticRenderer : VolumeAnalysisBaseRenderer, IChartDocka
         }
     }
 
-    internal override void OnIsVisibleAsChartWindowPartChanged(bool value)
+    internal override void OnVisibleChange(bool value)
     {
         chart.CommandProcessor.ExecuteCommand(new SetTimeStatisticsVisibilityChartCommand(chart, value));
     }

@@ -21,9 +21,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
       set => base.ShowAllSessions = value;
     }
 
-    internal override HistoryRequestParameters GetHistoryRequestParameters()
+    internal override HistoryRequestParameters CreateHistoryRequestParameters()
     {
-      HistoryRequestParameters historyRequestParameters = base.GetHistoryRequestParameters();
+      HistoryRequestParameters historyRequestParameters = base.CreateHistoryRequestParameters();
       // Enforced here as well as in the constructor, so requested history restarts bars at each
       // session close even if the model setting changes.
       historyRequestParameters.NewBarOnSessionBoundaryType = NewBarOnSessionBoundaryType.Close;

@@ -124,11 +124,6 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
             }
         }
     }
-    /// <summary>
-    /// Private property over the backing field. The public setter compares against this before
-    /// writing.
-    /// </summary>
-    private double valueAreaPercent { get => 낒냀낿; set => 낒냀낿 = value; }
 
     /// <summary>
     /// Redraw only. The coloring mode chooses how already computed rows are painted.
@@ -186,7 +181,6 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
             pocType = value;
             settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);        }
     }
-    private TPOChartPOCType pocType { get => 낒냀낤; set => 낒냀낤 = value; }
 
     public TPODrawLinesMode POCDrawLinesMode { 
 		get => pocDrawLinesMode; 
