@@ -183,3 +183,4 @@ namespace TradingPlatform.Serialization { }
 namespace TradingPlatform.Serialization.MVC.Impl { }
 namespace TradingPlatform.ServiceLayer { }
 namespace 넎.넎넌 { }
+namespace AdditionalRenderers { }

@@ -376,7 +376,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (dataCacheTool.ForceUpdateAdditionalPoints)
             {
                 dataCacheTool.ForceUpdateAdditionalPoints = false;
-                FillArc(ww, -1, cashItemSeries);
+                UpdateAdditionalPoints(ww, -1, cashItemSeries);
             }
         }
         /// <summary>
@@ -384,7 +384,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// array. Screen points are refreshed before the change and again after, so the new data
         /// points get screen coordinates.
         /// </summary>
-        internal override void FillArc(ChartWindow ww, int pointIndex = -1, ChartCashItemSeries cashItemSeries = null)
+        internal override void UpdateAdditionalPoints(ChartWindow ww, int pointIndex = -1, ChartCashItemSeries cashItemSeries = null)
         {
             UpdateScreenPointsALL(ww, cashItemSeries, true);
             var list = calcDoublePoints(ww, cashItemSeries);

@@ -4,7 +4,6 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.My;
-using Chart_CompositeChartDrawingsCollection = TradingPlatform.BusinessLayer.Chart.CompositeChartDrawingsCollection;
 using Chart_IDrawing = TradingPlatform.BusinessLayer.Chart.IDrawing;
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
 {
