@@ -148,7 +148,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
 
         double currentValue;
         long time;
-        냣.냣낺 customColoringManager;
+        CustomColoringManager customColoringManager;
         public TradingPlatform.BusinessLayer.VolumeAnalysisField Source
         {
             get { return source; }
@@ -164,7 +164,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
             get { return time; }
             internal set { time = value; }
         }
-        internal 냣.냣낺 CustomColoringManager
+        internal CustomColoringManager CustomColoringManager
         {
             get { return customColoringManager; }
             set { customColoringManager = value; }
