@@ -13,34 +13,47 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Coloring
 {
-    /// <summary>One colouring level: from <see cref="Value"/> percent of the maximum up, the level's colour; with an
-    /// alert, a value reaching <see cref="AlertValue"/> is told.</summary>
-    internal class ColoringLevel
+    /// <summary>A colouring level of a setting: the core's level (threshold in percent of the total, colours), the
+    /// sessions it holds in (null: all) and its alert.</summary>
+    internal class CustomLevelEntry
     {
-        public double Value { get; set; }
+        public CustomLevelEntry(double value, Color color)
+        {
+            this.Level = new VolumeProfileCustomColoringLevel { IsChecked = true, Value = value, LeftColor = color, RightColor = Color.White };
+        }
 
-        public Color Color { get; set; }
+        public VolumeProfileCustomColoringLevel Level { get; }
 
-        public Color TextColor { get; set; } = Color.White;
+        public ISessionsContainer SessionsContainer { get; set; }
 
         public AlertSettings Alert { get; } = new AlertSettings();
     }
 
-    /// <summary>A named set of colouring levels and its setting items.</summary>
+    /// <summary>A named set of colouring levels (positive values; the delta setting adds negative ones) and its
+    /// setting items. A value takes the checked level with the highest threshold it reaches.</summary>
     internal abstract class ColoringSettingBase : IDisposable
     {
         public const string SETTING_COLOR_ID = "_Color";
         protected const string SETTING_LEVELS_ID = "_Levels";
         protected const string SETTING_ALERT_ID = "_Alert";
+        protected const string CustomLevelSelectorTypePositive = "Positive";
+        protected const string CustomLevelSelectorTypeNegative = "Negative";
+
+        protected readonly Dictionary<string, List<CustomLevelEntry>> _customLevels = new Dictionary<string, List<CustomLevelEntry>>();
 
         protected ColoringSettingBase(string id)
         {
             this.Id = id;
-            this.Levels = new List<ColoringLevel>
+            this._customLevels[CustomLevelSelectorTypePositive] = new List<CustomLevelEntry>
             {
-                new ColoringLevel { Value = 0, Color = Color.FromArgb(60, 60, 60) },
-                new ColoringLevel { Value = 50, Color = Color.FromArgb(41, 98, 255) },
-                new ColoringLevel { Value = 90, Color = Color.FromArgb(239, 83, 80) }
+                new CustomLevelEntry(0, Color.FromArgb(60, 60, 60)),
+                new CustomLevelEntry(50, Color.FromArgb(41, 98, 255)),
+                new CustomLevelEntry(90, Color.FromArgb(239, 83, 80))
+            };
+            this._customLevels[CustomLevelSelectorTypeNegative] = new List<CustomLevelEntry>
+            {
+                new CustomLevelEntry(0, Color.FromArgb(120, 40, 40)),
+                new CustomLevelEntry(50, Color.FromArgb(239, 83, 80))
             };
         }
 
@@ -52,13 +65,24 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
 
         public int NumericPrecision { get; set; }
 
-        public List<ColoringLevel> Levels { get; }
+        public IEnumerable<CustomLevelEntry> AllLevels => this._customLevels.Values.SelectMany(l => l);
 
-        /// <summary>The level a value reaches (in percent of <paramref name="max"/>), or null below the first.</summary>
-        public virtual ColoringLevel GetLevel(double value, double max)
+        /// <summary>A level's threshold as a value: its percent of the total.</summary>
+        protected double GetCalculatedValue(VolumeProfileCustomColoringLevel level, double totalValue) => Math.Abs(totalValue) * level.Value / 100.0;
+
+        /// <summary>The checked level (of the sessions holding <paramref name="time"/>) with the highest threshold the
+        /// value reaches; null below all. The base looks at the positive levels with the value's magnitude.</summary>
+        internal virtual VolumeProfileCustomColoringLevel GetCustomLevel(long time, double actualValue, double totalValue, int deltaValue)
         {
-            double percent = max == 0 ? 0 : Math.Abs(value) * 100.0 / Math.Abs(max);
-            return this.Levels.Where(l => percent >= l.Value).OrderByDescending(l => l.Value).FirstOrDefault();
+            VolumeProfileCustomColoringLevel result = null;
+            foreach (var entry in this._customLevels[CustomLevelSelectorTypePositive])
+            {
+                if (!entry.Level.IsChecked || entry.SessionsContainer != null && !entry.SessionsContainer.ContainsDate(time))
+                    continue;
+                if (Math.Abs(actualValue) >= this.GetCalculatedValue(entry.Level, totalValue) && (result == null || result.Value < entry.Level.Value))
+                    result = entry.Level;
+            }
+            return result;
         }
 
         public virtual IList<SettingItem> Settings
@@ -66,31 +90,42 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
             get
             {
                 var items = new List<SettingItem>();
-                for (int i = 0; i < this.Levels.Count; i++)
+                foreach (var pair in this._customLevels)
                 {
-                    var level = this.Levels[i];
-                    items.Add(new SettingItemDouble(this.Id + SETTING_LEVELS_ID + i, level.Value) { Relation = this.Relation, SeparatorGroup = this.SeparatorGroup, DecimalPlaces = this.NumericPrecision });
-                    items.Add(new SettingItemPairColor(this.Id + SETTING_COLOR_ID + i, new PairColor(level.Color, level.TextColor, string.Empty, string.Empty)) { Relation = this.Relation, SeparatorGroup = this.SeparatorGroup });
-                    items.Add(new SettingItemBoolean(this.Id + SETTING_ALERT_ID + i, level.Alert.EnabledAlert) { Relation = this.Relation, SeparatorGroup = this.SeparatorGroup });
+                    for (int i = 0; i < pair.Value.Count; i++)
+                    {
+                        var entry = pair.Value[i];
+                        string key = this.Id + pair.Key + i;
+                        items.Add(new SettingItemDouble(key + SETTING_LEVELS_ID, entry.Level.Value) { Relation = this.Relation, SeparatorGroup = this.SeparatorGroup, DecimalPlaces = this.NumericPrecision });
+                        items.Add(new SettingItemPairColor(key + SETTING_COLOR_ID, new PairColor(entry.Level.LeftColor, entry.Level.RightColor, string.Empty, string.Empty)) { Relation = this.Relation, SeparatorGroup = this.SeparatorGroup });
+                        items.Add(new SettingItemBoolean(key + SETTING_ALERT_ID, entry.Alert.EnabledAlert) { Relation = this.Relation, SeparatorGroup = this.SeparatorGroup });
+                    }
                 }
+                if (this._customLevels[CustomLevelSelectorTypePositive].Count > 0)
+                    items.Add(new SettingItemPairColor(this.Id + SETTING_COLOR_ID, new PairColor(this._customLevels[CustomLevelSelectorTypeNegative][^1].Level.LeftColor, this._customLevels[CustomLevelSelectorTypePositive][^1].Level.LeftColor, string.Empty, string.Empty)) { Relation = this.Relation, SeparatorGroup = this.SeparatorGroup });
                 return items;
             }
             set
             {
                 var holder = new SettingsHolder(value);
-                for (int i = 0; i < this.Levels.Count; i++)
+                foreach (var pair in this._customLevels)
                 {
-                    var level = this.Levels[i];
-                    if (holder.TryGetValue(this.Id + SETTING_LEVELS_ID + i, out var v))
-                        level.Value = Convert.ToDouble(v.Value);
-                    if (holder.TryGetValue(this.Id + SETTING_COLOR_ID + i, out var c) && c.Value is PairColor pair)
+                    for (int i = 0; i < pair.Value.Count; i++)
                     {
-                        level.Color = pair.Color1;
-                        level.TextColor = pair.Color2;
+                        var entry = pair.Value[i];
+                        string key = this.Id + pair.Key + i;
+                        if (holder.TryGetValue(key + SETTING_LEVELS_ID, out var v))
+                            entry.Level.Value = Convert.ToDouble(v.Value);
+                        if (holder.TryGetValue(key + SETTING_COLOR_ID, out var c) && c.Value is PairColor colors)
+                        {
+                            entry.Level.LeftColor = colors.Color1;
+                            entry.Level.RightColor = colors.Color2;
+                        }
+                        if (holder.TryGetValue(key + SETTING_ALERT_ID, out var a))
+                            entry.Alert.EnabledAlert = (bool)a.Value;
+                        entry.Alert.Value = pair.Key == CustomLevelSelectorTypeNegative ? -entry.Level.Value : entry.Level.Value;
+                        entry.Alert.SessionsContainer = entry.SessionsContainer;
                     }
-                    if (holder.TryGetValue(this.Id + SETTING_ALERT_ID + i, out var a))
-                        level.Alert.EnabledAlert = (bool)a.Value;
-                    level.Alert.Value = level.Value;
                 }
             }
         }
@@ -113,32 +148,30 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
         }
     }
 
-    /// <summary>Levels kept apart for negative and positive values (deltas): the first levels for the negative zone,
-    /// the second for the positive one.</summary>
+    /// <summary>Levels kept apart for negative and positive values (deltas).</summary>
     internal class VPLevelDeltaPositivityColoringSetting : ColoringSettingBase
     {
         public VPLevelDeltaPositivityColoringSetting(string id)
             : base(id)
         {
-            this.NegativeLevels = new List<ColoringLevel>
-            {
-                new ColoringLevel { Value = 0, Color = Color.FromArgb(120, 40, 40) },
-                new ColoringLevel { Value = 50, Color = Color.FromArgb(239, 83, 80) }
-            };
         }
 
         protected virtual string FirstGroupSeparatorText => string.Empty;
 
         protected virtual string SecondGroupSeparatorText => string.Empty;
 
-        public List<ColoringLevel> NegativeLevels { get; }
-
-        public override ColoringLevel GetLevel(double value, double max)
+        internal override VolumeProfileCustomColoringLevel GetCustomLevel(long time, double actualValue, double totalValue, int deltaValue)
         {
-            if (value >= 0)
-                return base.GetLevel(value, max);
-            double percent = max == 0 ? 0 : Math.Abs(value) * 100.0 / Math.Abs(max);
-            return this.NegativeLevels.Where(l => percent >= l.Value).OrderByDescending(l => l.Value).FirstOrDefault();
+            var key = actualValue < 0 ? CustomLevelSelectorTypeNegative : CustomLevelSelectorTypePositive;
+            VolumeProfileCustomColoringLevel result = null;
+            foreach (var entry in this._customLevels[key])
+            {
+                if (!entry.Level.IsChecked || entry.SessionsContainer != null && !entry.SessionsContainer.ContainsDate(time))
+                    continue;
+                if (Math.Abs(actualValue) >= this.GetCalculatedValue(entry.Level, totalValue) && (result == null || result.Value < entry.Level.Value))
+                    result = entry.Level;
+            }
+            return result;
         }
     }
 
@@ -188,31 +221,27 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
         }
 
         /// <summary>The enabled and disabled alerts of the current field's levels.</summary>
-        public IEnumerable<AlertSettings> GetSettings() => this.GetColoringSetting(this.DataSource).Levels.Select(l => l.Alert);
+        public IEnumerable<AlertSettings> GetSettings() => this.GetColoringSetting(this.DataSource).AllLevels.Select(l => l.Alert);
 
-        protected Color GetColor(double value, double max, int side)
-        {
-            var level = this.GetColoringSetting(this.DataSource).GetLevel(side == 1 ? -Math.Abs(value) : value, max);
-            return level?.Color ?? Color.Empty;
-        }
+        /// <summary>The level of a value (side 1: the negative side).</summary>
+        protected VolumeProfileCustomColoringLevel GetLevel(long ticks, double value, double max, int side)
+            => this.GetColoringSetting(this.DataSource).GetCustomLevel(ticks, side == 1 ? -Math.Abs(value) : value, max, side);
 
-        public Brush GetBrush(long ticks, double value, double max, int side) => new SolidBrush(this.GetColor(value, max, side));
+        protected Color GetColor(long ticks, double value, double max, int side) => this.GetLevel(ticks, value, max, side)?.LeftColor ?? Color.Empty;
 
-        public Brush GetStringBrush(long ticks, double value, double max, int side)
-        {
-            var level = this.GetColoringSetting(this.DataSource).GetLevel(side == 1 ? -Math.Abs(value) : value, max);
-            return new SolidBrush(level?.TextColor ?? Color.White);
-        }
+        public Brush GetBrush(long ticks, double value, double max, int side) => new SolidBrush(this.GetColor(ticks, value, max, side));
+
+        public Brush GetStringBrush(long ticks, double value, double max, int side) => new SolidBrush(this.GetLevel(ticks, value, max, side)?.RightColor ?? Color.White);
 
         /// <summary>The level bands as rectangles of the unit range (for the settings' preview).</summary>
         public IEnumerable<BinnedRectangle> GetBinnedRectangles()
         {
-            var levels = this.GetColoringSetting(this.DataSource).Levels.OrderBy(l => l.Value).ToList();
+            var levels = this.GetColoringSetting(this.DataSource).AllLevels.Select(e => e.Level).Where(l => l.IsChecked).OrderBy(l => l.Value).ToList();
             for (int i = 0; i < levels.Count; i++)
             {
                 double from = levels[i].Value;
                 double to = i + 1 < levels.Count ? levels[i + 1].Value : 100;
-                yield return new BinnedRectangle(from, to, levels[i].Color);
+                yield return new BinnedRectangle(from, to, levels[i].LeftColor);
             }
         }
 
@@ -258,10 +287,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
         public void ApplySettings(IList<SettingItem> value, out bool alertsChanged) => this.UpdateSettings(value, out alertsChanged);
 
         /// <summary>The percent of <paramref name="max"/> of the level a value reaches (0 below the first).</summary>
-        public double GetCustomColoringLevel(long time, double value, double max, int side)
-            => this.GetColoringSetting(this.DataSource).GetLevel(side == 1 ? -Math.Abs(value) : value, max)?.Value ?? 0;
+        public double GetCustomColoringLevel(long time, double value, double max, int side) => this.GetLevel(time, value, max, side)?.Value ?? 0;
 
-        public Color GetLevelColor(long time, double value, double max, int side) => this.GetColor(value, max, side);
+        public Color GetLevelColor(long time, double value, double max, int side) => this.GetColor(time, value, max, side);
 
         public SolidBrush GetTextColor(long time, double value, double max, int side) => (SolidBrush)this.GetStringBrush(time, value, max, side);
     }
