@@ -8,6 +8,8 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.InfoWin
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.BusinessLayer.Chart;
 using System.Linq;
+using InfoWindowCore;
+using InfoWindowItems;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 using System.Xml.Serialization;
 using g;
