@@ -1,7 +1,7 @@
 namespace TradingPlatform.PresentationLayer.Plugins
 {
     /// <summary>Stand-in for the string holder Constants (its texts are absent): each member is a marker made from its name.</summary>
-    internal static class Constants
+    internal static partial class Constants
     {
         public const string ACCOUNT_NAME = "{Constants.ACCOUNT_NAME}";
         public const string CHOOSE_ACCOUNT_TEXT = "{Constants.CHOOSE_ACCOUNT_TEXT}";

@@ -17,6 +17,7 @@ using static TradingPlatform.BusinessLayer.Quote;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.Extensions;
 using TradingPlatform.PresentationLayer.Plugins;
+using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.View;
 using TradingPlatform.PresentationLayer.Renderers.Chart.BMP.BookmarkRenderers;

@@ -6,6 +6,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
+using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 

@@ -4,6 +4,7 @@ using System.Drawing;
 using System.IO;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
+using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnalysis;
 

@@ -9,6 +9,7 @@ using TradingPlatform.BusinessLayer.LocalOrders;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using static TradingPlatform.PresentationLayer.Plugins.Resources;
+using Strings = TradingPlatform.PresentationLayer.Plugins.Strings;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;

@@ -8,6 +8,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
+using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 
 #nullable enable annotations
 
