@@ -2,3 +2,5 @@
 // names: the info line's measuring renderer is 냣.냣내 (src/_/__.9.cs: mouse-down/current positions, 냯 to measure,
 // 낿 to draw, built with the order parameters it may be null for).
 global using InfoLineRenderer = 냣.냣내;
+// The chart's renderers compare the native mouse event's button with MouseButtons.Left/Right: the native buttons.
+global using MouseButtons = TradingPlatform.BusinessLayer.Native.NativeMouseButtons;

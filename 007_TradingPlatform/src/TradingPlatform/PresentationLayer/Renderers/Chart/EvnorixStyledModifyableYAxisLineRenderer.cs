@@ -69,7 +69,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             var result = base.ProcessMouseDown(e);
             var item = GetDataItemByMouse(e.Location, true, (ChartWindow)e.Window);
             if (item != null)
-                if (e.Button == System.Windows.Forms.MouseButtons.Left)
+                if (e.Button == NativeMouseButtons.Left)
                 {
                     if (!this.ReadOnly)
                     {
