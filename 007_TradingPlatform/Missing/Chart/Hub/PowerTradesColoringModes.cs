@@ -65,7 +65,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
         {
             get => new List<SettingItem>
             {
-                new SettingItemFile(SoundName, this.SoundPath, FilterType.SoundFile) { Checked = this.allowSound, WithCheckBox = true, DefaultFolder = FilesHelper.SoundsFolder },
+                new SettingItemFile(SoundName, this.SoundPath) { Checked = this.allowSound, WithCheckBox = true, DefaultFolder = FilesHelper.SoundsFolder },
                 new SettingItemBoolean(TelegramName, this.AllowSendToTelegram),
                 new SettingItemColor(ColorName, this.Color),
                 new SettingItemColor(HighlightName, this.HighlightColor)
@@ -158,7 +158,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
             {
                 new SettingItemDouble(FilterName, this.FilterVolume),
                 new SettingItemPairColor(ColorsName, new PairColor(this.filteredColor, this.otherColor, string.Empty, string.Empty)),
-                new SettingItemFile(SoundName, this.SoundPath, FilterType.SoundFile) { Checked = this.allowSound, WithCheckBox = true, DefaultFolder = FilesHelper.SoundsFolder },
+                new SettingItemFile(SoundName, this.SoundPath) { Checked = this.allowSound, WithCheckBox = true, DefaultFolder = FilesHelper.SoundsFolder },
                 new SettingItemBoolean(TelegramName, this.AllowSendToTelegram)
             };
             set

@@ -100,7 +100,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         public int ScreenY { get; private set; }
 
-        public Selection SelectionTracker => this.Selection;
+        public Selection SelectionTracker => this.selection;
 
         public void SetShowAllTradesAction(Action action) => this.showAllTradesAction = action;
 

@@ -36,8 +36,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             try
             {
                 var tool = dataCacheTool as LabelBasedLineDataCacheTool;
-                bool highlight = Selection.CurrentState == SelectionState.Selected || Selection.CurrentState == SelectionState.Hovered;
-                var pen = tool != null && tool.IsHovered ? tool.PenHover : highlight ? dataCacheTool.PenHighlight : dataCacheTool.Pen;
+                bool highlight = this.selection.CurrentState == SelectionState.Selected || this.selection.CurrentState == SelectionState.Hovered;
+                var pen = highlight ? dataCacheTool.PenHighlight : dataCacheTool.Pen;
                 Rectangle clientRect = ww.ClientRectangle;
                 int x = screenPoints[0][0];
                 if (x >= clientRect.Left && x <= clientRect.Right)
