@@ -8,6 +8,10 @@ public enum DateTimeRangeType
     Backwards = Backward,
     Previous = Backward,
     Current,
+    // the chart tools' names (h/charta)
+    LastTimeRange = Backward,
+    BackInTime = Backward,
+    CurrentTime = Current,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

@@ -12,4 +12,7 @@ public enum OrderTypeUsage
     TPnSL = Position,
     Trading = Order,
     CreateOrder = Order,
+    // the chart trading tools' names (h/charta)
+    Regular = Order,
+    Brackets = Position,
 }

@@ -8,5 +8,8 @@ public enum SettingItemValueChangingBehavior
     Immediately,
     Hide,
     Immediate = Immediately,
-    WithRedrawing = Immediately, // the renderers' settings: applied (and redrawn) as soon as changed
+    WithRedrawing = Immediately, // the renderers' settings: applied (and redrawn) as soon as changed,
+    // the chart files' names (h/charta)
+    WithRecalculate = Immediately,
+    ImmediatelyAfterEndEditOnly = OnLostFocus,
 }

@@ -14,4 +14,6 @@ public enum SettingItemValueChangingReason
     ControlValue = UserInput,
     /// <summary>Read back from storage (the value a setting has until something else changes it).</summary>
     Deserialization = Populating,
+    // the chart files' name (h/charta)
+    Programmatically = Populating,
 }

@@ -25,4 +25,9 @@ public enum VisibilityMode
     Never = Hidden, // the chart tools' settings that are never shown
     HiddenByDefault = Hidden,
     Internal = HiddenInGUI, // kept in settings, not shown
+    // the chart files' names (h/charta)
+    Hiden = Hidden,
+    HiddenAlways = Hidden,
+    Simplified = Simple,
+    All = ALL,
 }

@@ -8,6 +8,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         None,
         EndOfCurrentProfile,
         UntilIntersection,
-        Ray
+        Ray,
+        // the TPO renderer's name for no lines (h/charta)
+        Disabled = None
     }
 }
