@@ -6,7 +6,7 @@ namespace TradingPlatform.BusinessLayer.Utils;
 /// One level of a Fibonacci tool (e.g. 0.618): whether it is drawn, and, where UseCustom is set, its own line and
 /// caption font instead of the tool's.
 /// </summary>
-public class FibonacciLevelOptions
+public partial class FibonacciLevelOptions
 {
     public double Level { get; set; }
     public bool IsEnabled { get; set; } = true;

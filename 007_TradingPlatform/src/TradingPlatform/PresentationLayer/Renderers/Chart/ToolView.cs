@@ -36,6 +36,8 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
   /// </summary>
   protected const int POINT_DX = 9;
   internal readonly Selection selection;
+
+  internal Selection Selection => this.selection;
   internal readonly Movement movement;
 
   protected int BilletsCount
