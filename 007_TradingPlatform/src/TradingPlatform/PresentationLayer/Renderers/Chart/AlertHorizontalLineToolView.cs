@@ -111,7 +111,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         }
 
         // The icon font is centered at +8 and +10 inside the 16 px box.
-        gr.DrawString(ICON_ALARM_CLOCK, Fonts.ChartIconsFont12, closeBrush, this._switchEnabledRectangle.Left + 8, this._switchEnabledRectangle.Y + 10, Utils.StringFormatCenterCenter);
+        gr.DrawString(ICON_ALARM_CLOCK, Resources.Fonts.ChartIconsFont12, closeBrush, this._switchEnabledRectangle.Left + 8, this._switchEnabledRectangle.Y + 10, Utils.StringFormatCenterCenter);
     }
 
     protected override void DrawSelection(Graphics gr, ChartWindow ww, ChartRendererDrawingAdvancedParams param) { }

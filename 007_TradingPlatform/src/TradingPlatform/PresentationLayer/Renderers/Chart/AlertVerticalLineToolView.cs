@@ -140,7 +140,7 @@ public class AlertVerticalLineToolView : VerticalLineToolView
             closeBrush = this._labelDisableBrush;
         }
 
-        gr.DrawString(ICON_ALARM_CLOCK, Fonts.ChartIconsFont12, closeBrush, this._switchEnabledRectangle.Left + 8, this._switchEnabledRectangle.Y + 10, Utils.StringFormatCenterCenter);
+        gr.DrawString(ICON_ALARM_CLOCK, Resources.Fonts.ChartIconsFont12, closeBrush, this._switchEnabledRectangle.Left + 8, this._switchEnabledRectangle.Y + 10, Utils.StringFormatCenterCenter);
     }
 
     protected override void DrawSelection(Graphics gr, ChartWindow ww, ChartRendererDrawingAdvancedParams param) { }

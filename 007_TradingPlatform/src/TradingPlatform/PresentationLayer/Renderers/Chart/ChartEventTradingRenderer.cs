@@ -461,7 +461,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     if (item.Collapsed)
                     {
                         DrawingExtensions.DrawZoneInternal(gr, item.Rectangle, 10, "<<", this.itemBodyBackgroundBrush, itemColorFill, null, false, 
-                            Utils.StringFormatCenterCenter, Fonts.ChartIconsFont12, false, false, 2);
+                            Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
                         if (item == this.expandedItem)
                         {
                             // With both positions, call and put lines are drawn itemR above and
@@ -526,7 +526,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         int itemHeight = 30;
                         
                         DrawingExtensions.DrawZoneInternal(gr, item.Rectangle, 10, "<<", this.itemBodyBackgroundBrush, itemColorFill, null, false, 
-                            Utils.StringFormatCenterCenter, Fonts.ChartIconsFont12, false, false, 2);
+                            Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
                         // The generalZone rectangle is both the background and the area that
                         // routes mouse moves and clicks to the panel's buttons instead of the
                         // markers.
@@ -545,7 +545,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         // header by 8 px and the 30 px height by 2 px.
                         item.HeaderZone.Rectangle.Inflate(-4, -1);
                         gr.DrawString($"{"Strike"}{this.chart.Model.Symbol.Name}{"  "}{this.chart.Model.Symbol.FormatPrice(item.Price)}{" ?"}", 
-                            new Font(Fonts.Element, 14, FontStyle.Bold, GraphicsUnit.Pixel), this.generalBodyMessageBrush, item.HeaderZone.Rectangle, Utils.StringFormatCenterCenter);
+                            new Font(Resources.Fonts.Element, 14, FontStyle.Bold, GraphicsUnit.Pixel), this.generalBodyMessageBrush, item.HeaderZone.Rectangle, Utils.StringFormatCenterCenter);
 
                         item.RisksZone.Rectangle.X = item.generalZone.Rectangle.X;
                         item.RisksZone.Rectangle.Y = item.generalZone.Rectangle.Y + itemHeight;
@@ -689,7 +689,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                                     DrawingExtensions.DrawZoneInternal(gr, item.YesCloseZone.Rectangle, 4, "<<", this.itemBodyBackgroundBrush, 
                                         isClosePositionButtonHovered ? this.yesButtonFontBrush.Color : this.putItemMaskColor, null, 
-                                        false, Utils.StringFormatCenterCenter, Fonts.ChartIconsFont12, false, false, 2);
+                                        false, Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
 
                                     // The PnL cell starts 60 px into the column (buttonWidth - 15)
                                     // and is 90 px wide before shrinking. It sits beside the
@@ -748,7 +748,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                                     DrawingExtensions.DrawZoneInternal(gr, item.NoCloseZone.Rectangle, 4, "<<", this.itemBodyBackgroundBrush, 
                                         isClosePositionButtonHovered ? this.noButtonFontBrush.Color : this.putItemMaskColor, null, 
-                                        false, Utils.StringFormatCenterCenter, Fonts.ChartIconsFont12, false, false, 2);
+                                        false, Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
 
                                     // The put PnL cell is aligned to the panel's right edge,
                                     // mirroring the call PnL cell's left-side offset.
@@ -810,8 +810,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.noButtonHoverBrush = new SolidBrush(Application.Instance.Themes.SelectedTheme.SellHoverColor);
             this.yesButtonHoverPen = new Pen(Application.Instance.Themes.SelectedTheme.BuyHoverColor);
             this.noButtonHoverPen = new Pen(Application.Instance.Themes.SelectedTheme.SellHoverColor);
-            this.symbolHeaderFont = new Font(Fonts.Element, 14, FontStyle.Bold, GraphicsUnit.Pixel);
-            this.generalBodyMessageFont = new Font(Fonts.Element, 11, FontStyle.Regular, GraphicsUnit.Pixel);
+            this.symbolHeaderFont = new Font(Resources.Fonts.Element, 14, FontStyle.Bold, GraphicsUnit.Pixel);
+            this.generalBodyMessageFont = new Font(Resources.Fonts.Element, 11, FontStyle.Regular, GraphicsUnit.Pixel);
         }
 
         public override bool ProcessMouseMove(ChartMouseNativeEventArgs e)

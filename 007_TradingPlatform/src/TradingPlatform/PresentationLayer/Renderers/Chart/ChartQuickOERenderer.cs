@@ -273,9 +273,9 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
                 }
             }
             base.Draw(gr, window, windowsContainer, advParams);
-            Font regular15F = Fonts.Regular15F;
+            Font regular15F = Resources.Fonts.Regular15F;
             Font font = chartRendererDrawingAdvancedParams.Font;
-            Font regular9F = Fonts.Regular9F;
+            Font regular9F = Resources.Fonts.Regular9F;
             _clientBounds = chartRendererDrawingAdvancedParams.EvnorixChart.MainWindow.ClientRectangle;
             // The usable area stops 25 px above the bottom of the main window. Both the default
             // position and dragging respect this.
@@ -336,18 +336,18 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
                 난낸.낿(gr, _quantityZone.낒냎냷, 5, @string, _quantityZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _quantityZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, regular9F);
                 if (SelectedOrderType != null)
                 {
-                    난낸.낿(gr, _orderTypeZone.낒냎냷, 5, string2, _orderTypeZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _orderTypeZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Fonts.Regular9F);
+                    난낸.낿(gr, _orderTypeZone.낒냎냷, 5, string2, _orderTypeZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _orderTypeZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
                     if (SelectedOrderType.Behavior == OrderTypeBehavior.Limit || SelectedOrderType.Behavior == OrderTypeBehavior.Stop)
                     {
-                        난낸.낿(gr, _priceZone.낒냎냷, 5, text, _priceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _priceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Fonts.Regular9F);
-                        난낸.낿(gr, _timeInForceZone.낒냎냷, 5, text2, _timeInForceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Fonts.Regular9F);
+                        난낸.낿(gr, _priceZone.낒냎냷, 5, text, _priceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _priceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
+                        난낸.낿(gr, _timeInForceZone.낒냎냷, 5, text2, _timeInForceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
                     }
                     else if (SelectedOrderType.Behavior == OrderTypeBehavior.Market)
                     {
                         // Market orders have no price box, so the time-in-force box moves into the
                         // price slot. The hit test in FindZone then uses this shifted rectangle.
                         _timeInForceZone.낒냎냷.X = _priceZone.낒냎냷.X;
-                        난낸.낿(gr, _timeInForceZone.낒냎냷, 5, text2, _timeInForceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Fonts.Regular9F);
+                        난낸.낿(gr, _timeInForceZone.낒냎냷, 5, text2, _timeInForceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
                     }
                 }
             }
@@ -356,8 +356,8 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
             gr.DrawString(_sellCaption, font, _sellBrush, _sellCaptionZone.낒냎냷, IsSwitchSidesEnabled ? Utils.StringFormatNearCenter : Utils.StringFormatFarCenter);
             gr.DrawString(_buyCaption, font, _buyBrush, _buyCaptionZone.낒냎냷, IsSwitchSidesEnabled ? Utils.StringFormatFarCenter : Utils.StringFormatNearCenter);
             gr.DrawString(s3, font, _textBrush, _spreadZone.낒냎냷, Utils.StringFormatCenterCenter);
-            gr.DrawString(s, Fonts.Regular15F, _sellZone.낒냎냌 ? _sellHoverTextBrush : _textBrush, _sellZone.낒냎냷, Utils.StringFormatCenterCenter);
-            gr.DrawString(s2, Fonts.Regular15F, _buyZone.낒냎냌 ? _buyHoverTextBrush : _textBrush, _buyZone.낒냎냷, Utils.StringFormatCenterCenter);
+            gr.DrawString(s, Resources.Fonts.Regular15F, _sellZone.낒냎냌 ? _sellHoverTextBrush : _textBrush, _sellZone.낒냎냷, Utils.StringFormatCenterCenter);
+            gr.DrawString(s2, Resources.Fonts.Regular15F, _buyZone.낒냎냌 ? _buyHoverTextBrush : _textBrush, _buyZone.낒냎냷, Utils.StringFormatCenterCenter);
         }
         catch
         {

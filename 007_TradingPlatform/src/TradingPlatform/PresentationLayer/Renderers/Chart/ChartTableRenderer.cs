@@ -162,7 +162,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 			this.DefaultCellColor = theme.MiddleBackColor;
 
-			this.Font = Fonts.TableDefault;
+			this.Font = Resources.Fonts.TableDefault;
 		}
 
 		protected void DrawTableHeaders(Graphics gr, Rectangle clientRect, ChartRendererDrawingAdvancedParams param, float cellHeight)

@@ -260,13 +260,13 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
     private readonly Dictionary<int, Font> fonts = new Dictionary<int, Font>()
     {
         {
-            10, new Font(Fonts.IconsFont12.FontFamily, 12, GraphicsUnit.Pixel)
+            10, new Font(Resources.Fonts.IconsFont12.FontFamily, 12, GraphicsUnit.Pixel)
         },
         {
-            15, new Font(Fonts.IconsFont12.FontFamily, 17, GraphicsUnit.Pixel)
+            15, new Font(Resources.Fonts.IconsFont12.FontFamily, 17, GraphicsUnit.Pixel)
         },
         {
-            20, new Font(Fonts.IconsFont12.FontFamily, 22, GraphicsUnit.Pixel)
+            20, new Font(Resources.Fonts.IconsFont12.FontFamily, 22, GraphicsUnit.Pixel)
         }
     };
 
@@ -1707,7 +1707,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
         loadingInfoTextBrush = new SolidBrush(Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
 
         // Badge font.
-        GroupedSummInfoBackgroundFont = Fonts.UbuntuRegular11;
+        GroupedSummInfoBackgroundFont = Resources.Fonts.UbuntuRegular11;
         // Badge item fill.
         GroupedSummInfoItemBackgroundBrush = new SolidBrush(Application.Instance.Themes.SelectedTheme.PrimaryBackColor);
         // Normal badge border.
@@ -2561,7 +2561,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
             // Series glyph.
             string unicodedCounter = Strings.Series;
             // Glyph drawn.
-            gr.DrawString(unicodedCounter, Fonts.IconsFont12, Brushes.White, backgroudPointloc - 3, intScreenY + 3, infoStringFormat);
+            gr.DrawString(unicodedCounter, Resources.Fonts.IconsFont12, Brushes.White, backgroudPointloc - 3, intScreenY + 3, infoStringFormat);
             // The glyph takes 10 px before the first count.
             backgroudPointloc += 10;
             // Marked as drawn.

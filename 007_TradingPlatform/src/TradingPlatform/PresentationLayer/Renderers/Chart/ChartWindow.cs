@@ -148,6 +148,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// </summary>
         public double LastBarMinPosition => ClientRectangle.Width / XScale;//zero space that we want to see after bar
 
+        /// <summary>The number of bars the window holds at its scale (the chart files name it im).</summary>
+        public double im => LastBarMinPosition;
+
         public Rectangle ClientRectangle => new Rectangle(Rectangle.X + PaddingLeft + shl,
             Rectangle.Y + PaddingTop + shu,
             Rectangle.Width - PaddingLeft - PaddingRight - shl - shr,

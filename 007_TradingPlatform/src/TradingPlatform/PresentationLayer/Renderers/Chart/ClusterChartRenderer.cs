@@ -1362,13 +1362,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     if (volumeAnalysisData.Total.Delta < 0 && info.OpenPrice < info.ClosePrice)
                     {
-                        graphics.DrawString(DIVERGENCE_POSITIVE_ICON, Fonts.IconsFont10, info.ImbalanceInfoBox.ClusterDeltaDivergencePositiveBrush, offset.X + width / 2, textY -= height, imbalancesStringFormat);
+                        graphics.DrawString(DIVERGENCE_POSITIVE_ICON, Resources.Fonts.IconsFont10, info.ImbalanceInfoBox.ClusterDeltaDivergencePositiveBrush, offset.X + width / 2, textY -= height, imbalancesStringFormat);
                         return;
                     }
 
                     if (volumeAnalysisData.Total.Delta > 0 && info.OpenPrice > info.ClosePrice)
                     {
-                        graphics.DrawString(DIVERGENCE_NEGATIVE_ICON, Fonts.IconsFont10, info.ImbalanceInfoBox.ClusterDeltaDivergenceNegativeBrush, offset.X + width / 2, textY -= height, imbalancesStringFormat);
+                        graphics.DrawString(DIVERGENCE_NEGATIVE_ICON, Resources.Fonts.IconsFont10, info.ImbalanceInfoBox.ClusterDeltaDivergenceNegativeBrush, offset.X + width / 2, textY -= height, imbalancesStringFormat);
                     }
                 }
             }

@@ -176,8 +176,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// </summary>
         static TradingToolViewBase()
         {
-            tradeFont = Fonts.Regular9F;
-            IconsFont = Fonts.IconsFont10;
+            tradeFont = Resources.Fonts.Regular9F;
+            IconsFont = Resources.Fonts.IconsFont10;
             // The brushes must exist before the theme handler is attached, because drawing code
             // reads these fields directly.
             InitializeBrushes();

@@ -124,7 +124,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			}
 			else
 			{
-				var singleLabelSize = gr.MeasureString(DefaultText, Fonts.UbuntuMedium10);
+				var singleLabelSize = gr.MeasureString(DefaultText, Resources.Fonts.UbuntuMedium10);
 				Width = (int)singleLabelSize.Width + 5;
 			}
 			var btRect = new Rectangle(location.X, location.Y, Width, Height);
@@ -157,11 +157,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			{
 				if (!string.IsNullOrEmpty(DefaultImage))
 				{
-					gr.DrawString(DefaultImage, Fonts.IconsFont13, fntBrush, new PointF(btRect.Location.X + 3, btRect.Location.Y + 7));
+					gr.DrawString(DefaultImage, Resources.Fonts.IconsFont13, fntBrush, new PointF(btRect.Location.X + 3, btRect.Location.Y + 7));
 				}
 				else
 				{
-					gr.DrawString(DefaultText, Fonts.UbuntuMedium10, fntBrush, new PointF(btRect.Location.X + 3, btRect.Location.Y + 7));
+					gr.DrawString(DefaultText, Resources.Fonts.UbuntuMedium10, fntBrush, new PointF(btRect.Location.X + 3, btRect.Location.Y + 7));
 				}
 
 				return btRect;
