@@ -14,6 +14,11 @@ public enum DateTimeRangeType
     AbsolutePeriod = Custom,
     RelativeStart = Current,
     RelativeEnd = Backward,
+    Current,
+    // the chart tools' names (h/charta)
+    LastTimeRange = Backward,
+    BackInTime = Backward,
+    CurrentTime = Current,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

@@ -13,4 +13,7 @@ public enum OrderTypeUsage
     Trading = Order,
     CreateOrder = Order,
     SLTP = Position, // the orders panel's name for order types that can close a position (h/orders)
+    // the chart trading tools' names (h/charta)
+    Regular = Order,
+    Brackets = Position,
 }

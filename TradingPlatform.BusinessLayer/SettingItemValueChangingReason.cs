@@ -17,4 +17,6 @@ public enum SettingItemValueChangingReason
     /// <summary>The panel's factory default (not a value the user saved).</summary>
     Default = 100,
     Manually = UserInput, // the watchlist's name (h/orders)
+    // the chart files' name (h/charta)
+    Programmatically = Populating,
 }

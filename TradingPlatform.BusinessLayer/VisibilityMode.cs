@@ -30,4 +30,9 @@ public enum VisibilityMode
     NotVisibleInPluginSetting = HiddenInGUI, // the orders panel's name: kept in settings, not shown (h/orders)
     HiddenOnClient = HiddenInGUI, // the lookups' favourites and recents: kept in settings, not shown
     Restricted = HiddenInGUI,
+    // the chart files' names (h/charta)
+    Hiden = Hidden,
+    HiddenAlways = Hidden,
+    Simplified = Simple,
+    All = ALL,
 }

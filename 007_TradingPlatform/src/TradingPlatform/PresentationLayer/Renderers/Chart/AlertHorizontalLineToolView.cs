@@ -111,7 +111,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         }
 
         // The icon font is centered at +8 and +10 inside the 16 px box.
-        gr.DrawString(ICON_ALARM_CLOCK, Fonts.ChartIconsFont12, closeBrush, this._switchEnabledRectangle.Left + 8, this._switchEnabledRectangle.Y + 10, Utils.StringFormatCenterCenter);
+        gr.DrawString(ICON_ALARM_CLOCK, Resources.Fonts.ChartIconsFont12, closeBrush, this._switchEnabledRectangle.Left + 8, this._switchEnabledRectangle.Y + 10, Utils.StringFormatCenterCenter);
     }
 
     protected override void DrawSelection(Graphics gr, ChartWindow ww, ChartRendererDrawingAdvancedParams param) { }
@@ -120,7 +120,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
     /// A click on the icon only toggles the alert and consumes the event, so the base class never
     /// starts a select or a drag.
     /// </summary>
-    internal override void WClick(ChartMouseNativeEventArgs e)
+    internal override void HandleMouseDown(ChartMouseNativeEventArgs e)
     {
         if (this._switchEnabledRectangle.Contains(e.Location))
         {
@@ -130,7 +130,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         }
         else
         {
-            base.WClick(e);
+            base.HandleMouseDown(e);
         }
     }
 
@@ -154,7 +154,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         return !this._switchEnabledRectangle.Contains(e.X, e.Y) && base.AllowProcessDoubleClick(e);
     }
 
-    internal override NativeCursors GetNativeCursorType(ChartMouseNativeEventArgs e)
+    internal override NativeCursors GetCursor(ChartMouseNativeEventArgs e)
     {
         if (!this.Locked && e.Window != null)
         {

@@ -6,9 +6,9 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
+using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
-using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 

@@ -9,6 +9,7 @@ using TradingPlatform.BusinessLayer.LocalOrders;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using static TradingPlatform.PresentationLayer.Plugins.Resources;
+using Strings = TradingPlatform.PresentationLayer.Plugins.Strings;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
@@ -259,13 +260,13 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
     private readonly Dictionary<int, Font> fonts = new Dictionary<int, Font>()
     {
         {
-            10, new Font(Fonts.IconsFont12.FontFamily, 12, GraphicsUnit.Pixel)
+            10, new Font(Resources.Fonts.IconsFont12.FontFamily, 12, GraphicsUnit.Pixel)
         },
         {
-            15, new Font(Fonts.IconsFont12.FontFamily, 17, GraphicsUnit.Pixel)
+            15, new Font(Resources.Fonts.IconsFont12.FontFamily, 17, GraphicsUnit.Pixel)
         },
         {
-            20, new Font(Fonts.IconsFont12.FontFamily, 22, GraphicsUnit.Pixel)
+            20, new Font(Resources.Fonts.IconsFont12.FontFamily, 22, GraphicsUnit.Pixel)
         }
     };
 
@@ -1666,24 +1667,24 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
     /// <summary>
     /// The cursor comes from the hovered trading tool, or is none.
     /// </summary>
-    internal override NativeCursors GetToolsCursor(ChartMouseNativeEventArgs e)
+    internal override NativeCursors GetCursor(ChartMouseNativeEventArgs e)
     {
         // Not before data exists.
         if (!Chart.HasCorrectData)
             return NativeCursors.None;
         // Tool cursor.
         if (HoverTool is TradingToolViewBase tradingTool)
-            return tradingTool.GetToolsCursor(e);
+            return tradingTool.GetCursor(e);
         return NativeCursors.None;
     }
     /// <summary>
     /// The tooltip comes from the hovered trading tool, or is null.
     /// </summary>
-    internal override string GetTooltipText(ChartMouseNativeEventArgs e)
+    internal override string GetToolTip(ChartMouseNativeEventArgs e)
     {
         // Tool tooltip.
         if (HoverTool is TradingToolViewBase tradingTool)
-            return tradingTool.GetTooltipText(e);
+            return tradingTool.GetToolTipText(e);
         return null;
     }
     /// <summary>
@@ -1706,7 +1707,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
         loadingInfoTextBrush = new SolidBrush(Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
 
         // Badge font.
-        GroupedSummInfoBackgroundFont = Fonts.UbuntuRegular11;
+        GroupedSummInfoBackgroundFont = Resources.Fonts.UbuntuRegular11;
         // Badge item fill.
         GroupedSummInfoItemBackgroundBrush = new SolidBrush(Application.Instance.Themes.SelectedTheme.PrimaryBackColor);
         // Normal badge border.
@@ -2560,7 +2561,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
             // Series glyph.
             string unicodedCounter = Strings.Series;
             // Glyph drawn.
-            gr.DrawString(unicodedCounter, Fonts.IconsFont12, Brushes.White, backgroudPointloc - 3, intScreenY + 3, infoStringFormat);
+            gr.DrawString(unicodedCounter, Resources.Fonts.IconsFont12, Brushes.White, backgroudPointloc - 3, intScreenY + 3, infoStringFormat);
             // The glyph takes 10 px before the first count.
             backgroudPointloc += 10;
             // Marked as drawn.

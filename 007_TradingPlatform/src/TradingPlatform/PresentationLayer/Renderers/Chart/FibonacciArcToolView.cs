@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// Draws one arc per Fibonacci level centred on the second anchor, with a radius equal to the
     /// anchor distance scaled by the level percentage, plus one caption per level.
     /// </summary>
-    public class FibonacciArcToolView : ToolViews.BaseCurveToolView
+    public class FibonacciArcToolView : BaseCurveToolView
     {
 
         public override string Title => "Fibonacci Arc";
@@ -376,7 +376,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (dataCacheTool.ForceUpdateAdditionalPoints)
             {
                 dataCacheTool.ForceUpdateAdditionalPoints = false;
-                FillArc(ww, -1, cashItemSeries);
+                UpdateAdditionalPoints(ww, -1, cashItemSeries);
             }
         }
         /// <summary>
@@ -384,7 +384,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// array. Screen points are refreshed before the change and again after, so the new data
         /// points get screen coordinates.
         /// </summary>
-        internal override void FillArc(ChartWindow ww, int pointIndex = -1, ChartCashItemSeries cashItemSeries = null)
+        internal override void UpdateAdditionalPoints(ChartWindow ww, int pointIndex = -1, ChartCashItemSeries cashItemSeries = null)
         {
             UpdateScreenPointsALL(ww, cashItemSeries, true);
             var list = calcDoublePoints(ww, cashItemSeries);
