@@ -14,7 +14,6 @@ public enum DateTimeRangeType
     AbsolutePeriod = Custom,
     RelativeStart = Current,
     RelativeEnd = Backward,
-    Current,
     // the chart tools' names (h/charta)
     LastTimeRange = Backward,
     BackInTime = Backward,

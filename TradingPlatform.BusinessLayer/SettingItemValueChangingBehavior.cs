@@ -8,7 +8,7 @@ public enum SettingItemValueChangingBehavior
     Immediately,
     Hide,
     Immediate = Immediately,
-    WithRedrawing = Immediately, // the renderers' settings: applied (and redrawn) as soon as changed,
+    WithRedrawing = Immediately, // the renderers' settings: applied (and redrawn) as soon as changed
     AcceptAfterDelay = OnLostFocus, // the watchlist's indicator settings: applied when the editing ends, not on each keystroke (h/orders)
     // the chart files' names (h/charta)
     WithRecalculate = Immediately,
