@@ -4,7 +4,7 @@ public partial class PnLItem
 {
     /// <summary>The amount in its asset's precision, with the asset's name when <paramref name="showUnit"/>.</summary>
     public string FormatValue(bool showUnit = true)
-        => this.Asset != null ? this.Asset.FormatPriceWithCurrency(this.Value, showUnit) : this.Value.ToString("0.########");
+        => this.Asset != null ? this.Asset.FormatPriceWithCurrency(this.Value, showUnit) : new AssetFormattingDescription(this.AssetID, this.Value, showUnit).Format(this.Value);
 
     public string Format(bool showUnit = true) => this.FormatValue(showUnit);
 

@@ -1,6 +1,9 @@
 using System.Reflection;
 using TradingPlatform.PresentationLayer.Plugins;
 
+// The panels share one core and draw through GDI+, whose Linux library is not safe for two tables made at once.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Panels.Tests;
 
 /// <summary>
