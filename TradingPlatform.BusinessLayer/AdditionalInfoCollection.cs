@@ -3,7 +3,7 @@ using System.Collections;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>Extra fields of an order or object, by id.</summary>
-public class AdditionalInfoCollection : IEnumerable<AdditionalInfoItem>
+public partial class AdditionalInfoCollection : IEnumerable<AdditionalInfoItem>
 {
     private readonly List<AdditionalInfoItem> items;
 

@@ -5,4 +5,6 @@ public enum CloseOrderType
 {
     StopLoss,
     TakeProfit,
+    SL = StopLoss, // the orders panel's names (h/orders)
+    TP = TakeProfit,
 }

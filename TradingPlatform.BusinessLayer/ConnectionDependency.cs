@@ -8,6 +8,9 @@ public enum ConnectionDependencyBehavior
     Total,
     /// <summary>Depends on the listed connections.</summary>
     NonNull,
+    // 046's order entry: the saved orders' symbols' connections
+    DependOnAllSymbolsConnections = NonNull,
+    WarningIfAnyDependentConnectionIsDisconnected = NonNull,
     SpecifiedConnections = NonNull,
     /// <summary>Depends on the listed connections, all of which it needs connected.</summary>
     AllConnected,

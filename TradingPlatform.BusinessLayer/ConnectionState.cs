@@ -12,6 +12,7 @@ public enum ConnectionState
     Registered,
     Release,
 
+    Reconnection = 11, // 046's order entry: reconnecting
     Fail = Failed,
 
     // how a connect attempt ended (ConnectionResult.State): vendors name success Success or Connected

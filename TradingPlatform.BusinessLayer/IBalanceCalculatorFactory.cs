@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>Makes the calculators of margin and balance figures of an order type (the order entry forms show them).</summary>
-public interface IBalanceCalculatorFactory
+public partial interface IBalanceCalculatorFactory
 {
 }

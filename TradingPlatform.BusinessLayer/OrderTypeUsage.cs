@@ -7,9 +7,14 @@ public enum OrderTypeUsage
     Position,
     All,
 
+    // 046's order entry: close (reverse) orders, the order types of a new order
+    CRT = CloseOrder,
+    Default = Order,
+    Regular = Order,
     /// <summary>Used only to close a position (e.g. a stop loss or take profit).</summary>
     CloseOrder = 100,
     TPnSL = Position,
     Trading = Order,
     CreateOrder = Order,
+    SLTP = Position, // the orders panel's name for order types that can close a position (h/orders)
 }

@@ -5,5 +5,6 @@ public enum PriceMeasurement
 {
     Absolute,
     Offset,
+    Price = Absolute, // 046's order entry: a bracket given as a price
     Relative = Offset,
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A whole-number setting edited with a slider between its limits.</summary>
-public class SettingItemSlider : SettingItem
+public partial class SettingItemSlider : SettingItem
 {
     public int Minimum { get; set; }
     public int Maximum { get; set; } = 100;

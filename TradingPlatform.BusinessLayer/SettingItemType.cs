@@ -12,4 +12,6 @@ public enum SettingItemType
     FontWrite, File, Label, PairColor, Period, Object,
     /// <summary>A text alignment (left, centre, right).</summary>
     Alignment,
+    /// <summary>046's order entry quick buttons.</summary>
+    QuickButtons,
 }

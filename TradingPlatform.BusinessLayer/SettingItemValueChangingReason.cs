@@ -5,6 +5,7 @@ public enum SettingItemValueChangingReason
 {
     Populating,
     UserInput,
+    FromModel = 20, // 046's order entry: set from its model, no change notice back
     Gui = UserInput,
     User = UserInput,
     /// <summary>The settings screen hands the edited value to its owner.</summary>

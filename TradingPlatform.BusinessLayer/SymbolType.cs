@@ -21,6 +21,10 @@ public enum SymbolType
     Other,
 
     // other names callers use
+    /// <summary>A symbol whose order types are its own (046's order entry takes the request's, not the connection's).</summary>
+    Native = 130,
+    /// <summary>A market maker's symbol, traded through an account of another connection (046's order entry).</summary>
+    MarketMakerHosted = 131,
     Future = Futures,
     Option = Options,
     Index = Indexes,

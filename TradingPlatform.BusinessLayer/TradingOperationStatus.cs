@@ -5,6 +5,8 @@ public enum TradingOperationStatus
 {
     Success,
     NotAllowed,
+    Pass = Success, // 046's order entry rule checks
+    Passed = Success,
     Allowed = Success,
     OK = Success, // the history exporter's name for an allowed rule check
     Succeeded = Success,

@@ -6,6 +6,7 @@ public enum ValidateState
     Success,
     Warning,
     Error,
+    Yes = Success, // 046's modify position screen
     Fail = Error,
     Valid = Success,
     NotValid = Error,

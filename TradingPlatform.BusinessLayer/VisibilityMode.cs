@@ -6,6 +6,8 @@ public enum VisibilityMode
     Visible,
     Hidden,
     HiddenInGUI,
+    /// <summary>Passed with a panel's settings at run time, not kept when saved (046's order entry template cache).</summary>
+    SkipOnSave = 40,
     OnlyInner = HiddenInGUI, // the name the colour picker saves its favourites under (kept in settings, not shown)
     OnlyInRuntime = HiddenInGUI, // the connection screen's recent connections: kept in settings, not shown
     Simple,

@@ -4,7 +4,7 @@ using System.Runtime.CompilerServices;
 namespace TradingPlatform.BusinessLayer.DataBinding;
 
 /// <summary>Base of bindable objects: SetValue stores a new value and raises PropertyChanged when it differs.</summary>
-public abstract class BindableEntity : IBindableEntity
+public abstract partial class BindableEntity : IBindableEntity
 {
     public event PropertyChangedEventHandler PropertyChanged;
 

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>The margin an order would take, as the vendor describes it: lines of caption and value.</summary>
-public class MarginInfo
+public partial class MarginInfo
 {
     public SettingItem[] Items { get; }
 

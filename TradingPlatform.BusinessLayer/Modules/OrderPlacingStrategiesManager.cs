@@ -3,7 +3,7 @@ using System.Reflection;
 namespace TradingPlatform.BusinessLayer.Modules;
 
 /// <summary>The registry of the order-placing strategies of the program's parts, and of the strategies created from them.</summary>
-public sealed class OrderPlacingStrategiesManager
+public sealed partial class OrderPlacingStrategiesManager
 {
     private readonly object locker = new();
     private PlaceOrderStrategies.OrderPlacingStrategyInfo[] all = Array.Empty<PlaceOrderStrategies.OrderPlacingStrategyInfo>();

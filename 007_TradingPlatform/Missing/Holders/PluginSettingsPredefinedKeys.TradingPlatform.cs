@@ -1,7 +1,7 @@
 namespace TradingPlatform.PresentationLayer.Plugins
 {
     /// <summary>Stand-in for the string holder PluginSettingsPredefinedKeys (its texts are absent): each member is a marker made from its name.</summary>
-    internal static class PluginSettingsPredefinedKeys
+    public static class PluginSettingsPredefinedKeys
     {
         public const string Account = "{PluginSettingsPredefinedKeys.Account}";
         public const string AccountParameter = "{PluginSettingsPredefinedKeys.AccountParameter}";

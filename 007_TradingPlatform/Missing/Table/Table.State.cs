@@ -458,6 +458,12 @@ public partial class Table
                 RaiseSelectionChanged();
                 ev.Handled = true;
                 break;
+            case NativeKey.Delete: // the rows' owner removes the selected items (046's multiple order entry)
+                if (DeletePressed == null || selectedItemIds.Count == 0)
+                    return;
+                DeletePressed();
+                ev.Handled = true;
+                break;
             case NativeKey.PageUp:
                 Scroll(-Math.Max(1, visibleRowsCount));
                 ev.Handled = true;

@@ -485,7 +485,7 @@ public class EmbeddedOrderEntryPanel :
         get
         {
             var result = base.Settings;
-            var customTitle = result.GetItemByName(nameof(WindowParameters.CustomTitle));
+            var customTitle = result.GetItemByName(PluginSettingsPredefinedKeys.CustomTitle);
             // A custom title is hidden from settings because this panel has no header.
             customTitle.VisibilityMode = VisibilityMode.Hidden;
 

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Modules.PlaceOrderStrategies;
 
 /// <summary>An order-placing strategy class the registry found.</summary>
-public class OrderPlacingStrategyInfo : ScriptInfo
+public partial class OrderPlacingStrategyInfo : ScriptInfo
 {
     public OrderPlacingStrategyInfo(Type type, string name)
         : base(type, name)

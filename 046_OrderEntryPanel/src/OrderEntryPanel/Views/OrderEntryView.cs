@@ -105,8 +105,8 @@ namespace OrderEntryPanel.Views
 				new SelectItem("Multi", BracketsMode.Multi)
 			};
 			// The Single item is labelled "Simple" on screen, while the mode value stays Single.
-			BracketsModeSwitcher.SetLabel(BracketsMode.Single, "Simple");
-			BracketsModeSwitcher.SetLabel(BracketsMode.Multi, "Multi");
+			BracketsModeSwitcher.SetLabel((int)BracketsMode.Single, "Simple");
+			BracketsModeSwitcher.SetLabel((int)BracketsMode.Multi, "Multi");
 			BracketsModeSwitcher.Populate();
 			BracketsModeSwitcher.PropertyChanged += BracketsOnPropertyChanged;
 

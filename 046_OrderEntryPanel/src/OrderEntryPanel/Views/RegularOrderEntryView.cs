@@ -84,12 +84,12 @@ namespace OrderEntryPanel.Views
 
         private protected override IBracketViewController CreateStopLossViewController(IHtmlBindable browser)
         {
-            return new BracketViewController.BracketViewController(browser, "stop_loss", new StopLossBehavior());
+            return new ViewControllers.Brackets.Single.BracketViewController.BracketViewController(browser, "stop_loss", new StopLossBehavior());
         }
 
         private protected override IBracketViewController CreateTakeProfitViewController(IHtmlBindable browser)
         {
-            return new BracketViewController.BracketViewController(browser, "take_profit", new TakeProfitBehavior());
+            return new ViewControllers.Brackets.Single.BracketViewController.BracketViewController(browser, "take_profit", new TakeProfitBehavior());
         }
 
         protected override void BindContext()

@@ -37,6 +37,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         Undefined,
         UserAction,
         UserInitiated,
+        CloseWindow = ClosedInternally, // 046's brackets screen closes its own window
     }
 
 }

@@ -166,7 +166,7 @@ namespace OrderEntryPanel.Models.SavedOrders
         /// Returns the raw value, used for sorting by the column's comparing type, plus display
         /// text. The text falls back to ToString only when a formatted value is requested.
         /// </summary>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
         {
             string formattedValue = null;
             object value = null;

@@ -55,6 +55,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         [Description("Currency (Net), %")]
         CurrencyNetPercent,
+        
+        // the order entry's position info names (046) for the same values; the last equals the member above, so the
+        // values below keep their numbers
+        Netted = Currency,
+        NettedValue = CurrencyNet,
+        Gross = CurrencyGross,
+        GrossPercent = CurrencyGrossPercent,
+        TicksByQuantity = TicksQty,
+        PointsByQuantity = PointsQty,
+        NettedPercent = CurrencyNetPercent,
 
         /// <summary>
         /// TicksQty and PointsQty are 11 and 12; inserting a member before them would change these

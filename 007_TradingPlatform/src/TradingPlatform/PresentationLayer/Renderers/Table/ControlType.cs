@@ -34,6 +34,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>A selector (the details panels' name).</summary>
         ComboBox
         ,
+        NumericUpDown = NumericSpinner, // 046's multiple order entry table
         /// <summary>A link drawn over a gradient (the symbol details panel's name).</summary>
         GradientRendererLink = Link,
         /// <summary>A numeric spinner (the symbol details panel's name).</summary>

@@ -8,6 +8,7 @@ namespace OrderEntryPanel.ViewControllers.Brackets.Multiple
     using TradingPlatform.BusinessLayer.DataBinding.Mvvm;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
+    using TradingPlatform.BusinessLayer.Utils;
 
     /// <summary>
     /// One stop-loss or take-profit section of the order entry panel; it owns a list of bracket

@@ -6,5 +6,6 @@ namespace OrderEntryPanel.ViewControllers.Brackets.Multiple;
 public enum QuantityMeasurement
 {
     Absolute = 0,
+    Quantity = Absolute, // the brackets group's name for a plain quantity
     Percentage = 1
 }

@@ -528,7 +528,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.OrderEntry
     {
         Single = 0,
         Multiple = 1,
-        Multi,
+        Multi = Multiple, // the order entry's name for the same mode (its switcher's second radio)
+        Group = Single, // the single bracket popup: shown while one bracket of each kind is edited
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.Plugins.PluginParameters

@@ -541,7 +541,7 @@ namespace OrderEntryPanel.ViewControllers.Brackets.Single.BracketViewController
             // The tick can vary with price level; NaN asks for the symbol's default tick.
             var variableTick = this.Symbol.FindVariableTick(price);
             decimal num = (Decimal) variableTick.TickSize;
-            int precision = variableTick.Precision;
+            int precision = variableTick.Precision ?? this.Symbol.Precision;
             this.Minimum = num;
             this.Maximum = (Decimal) int.MaxValue;
             this.Increment = num;

@@ -1,0 +1,5 @@
+namespace TradingPlatform.BusinessLayer.DataBinding.Mvvm;
+
+public abstract partial class BindableView : IBindableView
+{
+}
