@@ -21,7 +21,7 @@ public abstract partial class OrderRequestParameters
         this.PositionId = other.PositionId;
         this.GroupId = other.GroupId;
         this.Comment = other.Comment;
-        this.AdditionalParameters = other.AdditionalParameters;
+        this.additionalParameters = other.AdditionalParameters; // the fields are copied: the list is not read again
         this.StopLossItems = other.StopLossItems;
         this.TakeProfitItems = other.TakeProfitItems;
     }

@@ -2,6 +2,32 @@ namespace TradingPlatform.BusinessLayer;
 
 public abstract partial class OrderRequestParameters
 {
+    private IList<SettingItem> additionalParameters = new List<SettingItem>();
+
+    /// <summary>
+    /// Keeps the order form's settings and takes the order's fields from the settings of their names ("Side", "Price",
+    /// "TriggerPrice", "TrailOffset", "Quantity", "Time in force"), where the list holds them: an order entry builds
+    /// its request from its form's settings alone (046).
+    /// </summary>
+    private void SetAdditionalParameters(IList<SettingItem> value)
+    {
+        this.additionalParameters = value;
+        if (value == null || value.Count == 0)
+            return;
+        if (value.TryGetValue("Side", out Side side))
+            this.Side = side;
+        if (value.TryGetValue("Price", out double price))
+            this.Price = price;
+        if (value.TryGetValue("TriggerPrice", out double triggerPrice))
+            this.TriggerPrice = triggerPrice;
+        if (value.TryGetValue("TrailOffset", out double trailOffset))
+            this.TrailOffset = trailOffset;
+        if (value.TryGetValue("Quantity", out double quantity))
+            this.Quantity = quantity;
+        if (value.TryGetValue("Time in force", out TimeInForce timeInForce))
+            this.TimeInForce = timeInForce;
+    }
+
     /// <summary>Takes every field of the order the other request describes (046's saved orders keep a request so).</summary>
     public void UpdateFrom(OrderRequestParameters other)
     {
@@ -21,7 +47,7 @@ public abstract partial class OrderRequestParameters
         this.PositionId = other.PositionId;
         this.GroupId = other.GroupId;
         this.Comment = other.Comment;
-        this.AdditionalParameters = other.AdditionalParameters;
+        this.additionalParameters = other.AdditionalParameters; // the fields are copied: the list is not read again
         this.StopLossItems = other.StopLossItems;
         this.TakeProfitItems = other.TakeProfitItems;
     }

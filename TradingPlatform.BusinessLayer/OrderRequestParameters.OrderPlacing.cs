@@ -54,7 +54,7 @@ public abstract partial class OrderRequestParameters
     {
         var clone = (OrderRequestParameters)this.MemberwiseClone();
         clone.RequestId = NewRequestId();
-        clone.AdditionalParameters = this.AdditionalParameters?.ToList() ?? new List<SettingItem>();
+        clone.additionalParameters = this.AdditionalParameters?.ToList() ?? new List<SettingItem>(); // fields are cloned: not read again
         clone.StopLossItems = this.StopLossItems.ToList();
         clone.TakeProfitItems = this.TakeProfitItems.ToList();
         return clone;

@@ -37,7 +37,7 @@ public abstract partial class OrderRequestParameters : RequestParameters
     public string Comment { get; set; }
 
     /// <summary>The vendor's own order settings (from its order settings list), by name.</summary>
-    public IList<SettingItem> AdditionalParameters { get; set; } = new List<SettingItem>();
+    public IList<SettingItem> AdditionalParameters { get => this.additionalParameters; set => this.SetAdditionalParameters(value); }
 
     protected OrderRequestParameters()
     { }

@@ -19,11 +19,15 @@ public abstract partial class OrderType
     public virtual IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
     {
         var settings = new List<SettingItem>();
+        // the side (046's order entry shows it as the buy/sell switch and builds its request from it)
+        settings.Add(new SettingItemSelectorLocalized("Side", parameters?.Side ?? Side.Buy, new List<SelectItem> { new("Buy", Side.Buy), new("Sell", Side.Sell) }));
         if (this.Behavior is OrderTypeBehavior.Limit or OrderTypeBehavior.StopLimit)
             settings.Add(new SettingItemDouble("Price", parameters?.Price ?? double.NaN));
         if (this.Behavior is OrderTypeBehavior.Stop or OrderTypeBehavior.StopLimit or OrderTypeBehavior.TrailingStop)
             settings.Add(new SettingItemDouble("TriggerPrice", parameters?.TriggerPrice ?? double.NaN));
         settings.Add(new SettingItemDouble("Quantity", parameters?.Quantity ?? 0));
+        if (this.AllowedTifs?.Length > 0)
+            settings.Add(new SettingItemSelectorLocalized("Time in force", parameters?.TimeInForce ?? this.AllowedTifs[0], this.AllowedTifs.Select(t => new SelectItem(t.ToString(), t)).ToList()));
         return settings;
     }
 

@@ -122,7 +122,7 @@ public partial class Binding : IDisposable
             else if (!TryChangeType(value, toProperty.PropertyType, out value))
                 return;
 
-            if (Equals(toProperty.GetValue(to), value))
+            if (toProperty.CanRead && Equals(toProperty.GetValue(to), value)) // a set-only property (a view controller's) is always set
                 return;
             toProperty.SetValue(to, value);
         }

@@ -831,7 +831,7 @@ namespace OrderEntryPanel.ViewModels
 
             // Global trading status, the manual lock and the account lock all give the same
             // "Trading is locked" text.
-            if (Core.Instance.TradingStatus != TradingStatus.Allowed || this.IsTradingLockedManually || this.Account.IsLocked())
+            if (Core.Instance.TradingStatus != TradingStatus.Allowed || this.IsTradingLockedManually || this.Account?.IsLocked() == true)
             {
                 this.IsTradingLocked = true;
                 this.LockTradingText = TRADING_LOCKED_MESSAGE;

@@ -101,8 +101,8 @@ namespace OrderEntryPanel.Views
 			BracketsModeSwitcher.Initialize();
 			BracketsModeSwitcher.Items = new List<SelectItem>
 			{
-				new SelectItem("Single", BracketsMode.Single),
-				new SelectItem("Multi", BracketsMode.Multi)
+				new SelectItem("Single", (int)BracketsMode.Single),
+				new SelectItem("Multi", (int)BracketsMode.Multi)
 			};
 			// The Single item is labelled "Simple" on screen, while the mode value stays Single.
 			BracketsModeSwitcher.SetLabel((int)BracketsMode.Single, "Simple");

@@ -40,8 +40,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
         LaunchCompleted,
         Loaded,
         PopulatedFromWorkspace,
-        Populating,
-        Refresh,
+        Populating = 45, // populate under way, before Populated (the order entry's timer works from it on)
+        Refresh = 63, // the value it had after Populating
         Running,
         Started,
         Stopping,
