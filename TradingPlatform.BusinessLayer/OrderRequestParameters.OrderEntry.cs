@@ -5,9 +5,10 @@ public abstract partial class OrderRequestParameters
     private IList<SettingItem> additionalParameters = new List<SettingItem>();
 
     /// <summary>
-    /// Keeps the order form's settings and takes the order's fields from the settings of their names ("Side", "Price",
-    /// "TriggerPrice", "TrailOffset", "Quantity", "Time in force"), where the list holds them: an order entry builds
-    /// its request from its form's settings alone (046).
+    /// Keeps the order form's settings; the order's fields still unset (no quantity, no prices) take the values of the
+    /// settings of their names ("Quantity", "Price", "TriggerPrice", "TrailOffset"), and the side and time in force those
+    /// of "Side" and "Time in force", where the list holds them: an order entry builds its request from its form's
+    /// settings alone (046), then may convert the quantity (units to lots), which a later list doesn't undo.
     /// </summary>
     private void SetAdditionalParameters(IList<SettingItem> value)
     {
@@ -16,13 +17,13 @@ public abstract partial class OrderRequestParameters
             return;
         if (value.TryGetValue("Side", out Side side))
             this.Side = side;
-        if (value.TryGetValue("Price", out double price))
+        if (double.IsNaN(this.Price) && value.TryGetValue("Price", out double price))
             this.Price = price;
-        if (value.TryGetValue("TriggerPrice", out double triggerPrice))
+        if (double.IsNaN(this.TriggerPrice) && value.TryGetValue("TriggerPrice", out double triggerPrice))
             this.TriggerPrice = triggerPrice;
-        if (value.TryGetValue("TrailOffset", out double trailOffset))
+        if (double.IsNaN(this.TrailOffset) && value.TryGetValue("TrailOffset", out double trailOffset))
             this.TrailOffset = trailOffset;
-        if (value.TryGetValue("Quantity", out double quantity))
+        if ((this.Quantity == 0 || double.IsNaN(this.Quantity)) && value.TryGetValue("Quantity", out double quantity))
             this.Quantity = quantity;
         if (value.TryGetValue("Time in force", out TimeInForce timeInForce))
             this.TimeInForce = timeInForce;

@@ -125,6 +125,29 @@ public class OrderEntryPanelTests
     }
 
     [Fact]
+    public void The_embedded_order_entrys_market_button_buys_at_market()
+    {
+        var symbol = NewSymbol();
+        var panel = PanelTests.Open<EmbeddedOrderEntryPanel>("EmbeddedOrderEntry");
+        panel.PluginState = PluginState.Populated;
+        panel.CurrentSymbol = symbol;
+        panel.CurrentAccount = connection.Value.BusinessObjects.Accounts.Single();
+        panel.OnAsyncTimer();
+        var model = (EmbeddedOrderEntryViewModel)typeof(OrderEntry<EmbeddedOrderEntryViewModel, EmbeddedOrderEntryView>)
+            .GetField("ViewModel", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(panel)!;
+        model.AdditionalParameters.GetItemByName("Quantity").Value = 20000d;
+
+        Click(panel, "buy_mkttext");
+
+        var order = WaitFor(() => Core.Instance.Orders.FirstOrDefault(o => o.Symbol == symbol));
+        Assert.NotNull(order);
+        Assert.Equal(Side.Buy, order.Side);
+        Assert.Equal(OrderType.Market, order.OrderTypeId);
+        Assert.Equal(0.2, order.TotalQuantity);
+        panel.Dispose();
+    }
+
+    [Fact]
     public void A_refused_order_shows_the_brokers_refusal()
     {
         var symbol = NewSymbol();
