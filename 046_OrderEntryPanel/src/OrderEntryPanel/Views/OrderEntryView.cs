@@ -101,12 +101,12 @@ namespace OrderEntryPanel.Views
 			BracketsModeSwitcher.Initialize();
 			BracketsModeSwitcher.Items = new List<SelectItem>
 			{
-				new SelectItem("Single", BracketsMode.Single),
-				new SelectItem("Multi", BracketsMode.Multi)
+				new SelectItem("Single", (int)BracketsMode.Single),
+				new SelectItem("Multi", (int)BracketsMode.Multi)
 			};
 			// The Single item is labelled "Simple" on screen, while the mode value stays Single.
-			BracketsModeSwitcher.SetLabel(BracketsMode.Single, "Simple");
-			BracketsModeSwitcher.SetLabel(BracketsMode.Multi, "Multi");
+			BracketsModeSwitcher.SetLabel((int)BracketsMode.Single, "Simple");
+			BracketsModeSwitcher.SetLabel((int)BracketsMode.Multi, "Multi");
 			BracketsModeSwitcher.Populate();
 			BracketsModeSwitcher.PropertyChanged += BracketsOnPropertyChanged;
 
