@@ -8,4 +8,8 @@ public enum ConnectionType
     LocalActiveBroker,
     Paper,
     Demo,
+    // exchanges 007's symbol lookup filters out of a replay (h/sim)
+    Kraken = 100,
+    Coinbase = 101,
+    Deribit = 102,
 }

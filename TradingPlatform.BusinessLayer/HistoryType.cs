@@ -21,4 +21,7 @@ public enum HistoryType
     /// <summary>Bars and ticks of trades both (a symbol whose history is both).</summary>
     Both = 101,
     DOM_Quotes = BidAsk, // the CSV import's name for quotes history
+    // 007's simulation controls' names (h/sim)
+    Trades = Last,
+    OpenInterest = 8,
 }

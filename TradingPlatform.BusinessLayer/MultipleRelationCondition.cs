@@ -5,4 +5,6 @@ public enum MultipleRelationCondition
 {
     And,
     Or,
+    // 007's simulation controls' name (h/sim)
+    All = And,
 }

@@ -31,4 +31,9 @@ public enum NettingType
     Undefined = Default,
     /// <summary>No netting rule given (the details panels' name).</summary>
     None = Default,
+    // the netting modes 007's simulation controls offer for a replayed symbol (h/sim)
+    Position_Immediate = 130,
+    Account_Immediate = 131,
+    Account = 132,
+    No = 133,
 }

@@ -33,7 +33,8 @@ public partial class SettingItemRelation
             {
                 ChangedItem = parent,
                 DependentItem = dependentItem,
-                IsPopulating = isPopulating
+                IsPopulating = isPopulating,
+                RelationValuesByParentItem = this.Dependencies.Where(d => items.GetItemByName(d.Key) != null).ToDictionary(d => items.GetItemByName(d.Key), d => d.Value)
             });
         }
         return handled;

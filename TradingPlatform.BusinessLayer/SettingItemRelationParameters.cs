@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>What a relation is applied to: the parent setting whose value changed and the setting that depends on it.</summary>
-public class SettingItemRelationParameters
+public partial class SettingItemRelationParameters
 {
     public SettingItem ChangedItem { get; set; }
     public SettingItem DependentItem { get; set; }

@@ -18,7 +18,7 @@ public partial class Symbol
     public OptionCodingStyle OptionStyle { get; internal set; }
 
     /// <summary>Id of the option series the symbol belongs to.</summary>
-    public string OptionSerie { get; internal set; }
+    public OptionSerie OptionSerie { get; internal set; }
 
     /// <summary>The sessions of the container the symbol trades in, taken once from its connection's vendor; null without one.</summary>
     public SymbolSessionsInfo CurrentSessionsInfo

@@ -11,4 +11,8 @@ public enum EveryPriceInsideBarDirection
     Auto = ByBarDirection, // the names 007's quote builders use
     Up = FromLowToHigh,
     Down = FromHighToLow,
+    // 007's simulation controls' names (h/sim)
+    UpDown = 10,
+    DownUp = 11,
+    Random = 12,
 }

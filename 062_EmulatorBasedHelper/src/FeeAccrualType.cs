@@ -10,4 +10,7 @@ public enum FeeAccrualType
     // The names 008's fee calculators use.
     Volume = PerSide,
     TurnOver = PerRound,
+    // 007's simulation controls' names (h/sim)
+    Trade = PerSide,
+    Day = 10,
 }

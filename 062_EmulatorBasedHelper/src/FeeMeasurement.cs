@@ -13,4 +13,9 @@ public enum FeeMeasurement
     Point = Absolute,
     LotSize = AbsolutePerlot,
     Amount = 100,    // a fixed amount: 008 charges nothing for it
+    // 007's simulation controls' names (h/sim)
+    Percents = Percent,
+    Monetarily = Absolute,
+    Points = Point,
+    UnitsPerTransaction = AbsolutePerlot,
 }

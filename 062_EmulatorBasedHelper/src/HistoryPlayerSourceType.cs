@@ -32,5 +32,13 @@ public enum HistoryPlayerSourceType
     /// <summary>
     /// Proceed with DOM quotes.
     /// </summary>
-    Dom
+    Dom,
+    // the DOM sources 007's simulation controls offer (h/sim)
+    Midpoint = MidPoint,
+    LoadHistory = 20,
+    Combined = 21,
+    Classic = 22,
+    OnlyNBBO = 23,
+    VerticalLine = 24,
+    Random = 25,
 }

@@ -20,5 +20,9 @@ public enum HistoryPlayerSpeed
     Fast,
     Normal,
     OnTick,
-    FastForward
+    FastForward,
+    // 046's Market Replay panel's names: the timer plays with a delay, pause waits for steps (h/sim)
+    Timer = Normal,
+    Pause = OnTick,
+    Maximum = FastForward,
 }

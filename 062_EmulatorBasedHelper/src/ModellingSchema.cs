@@ -8,5 +8,14 @@ public enum ModellingSchema
     OHLC,
     Close,
     Open,
-    EveryPriceInside
+    EveryPriceInside,
+    // 007's simulation controls' bar schemas and execution modes (h/sim)
+    TwoPrices = OHLC,
+    EveryPrice = EveryPriceInside,
+    CloseOpen = 11,
+    OneMinute = 12,
+    AccordingToHistory = 20,
+    AlwaysBetweenBidAndAsk = 21,
+    AlwaysMoreFavorablePriceForTrader = 22,
+    OnlyTouchBarPricesAccordingToHistory = 23,
 }

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
+using PeriodIterator = SimulationEnvironmentControls.Models.History.HistoryItemsEnumerator;
 
 using TradingPlatform.BusinessLayer;
 

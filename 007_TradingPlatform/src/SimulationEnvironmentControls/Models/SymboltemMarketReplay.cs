@@ -10,7 +10,7 @@ namespace SimulationEnvironmentControls.Models
     /// Replay settings for one symbol: quote generation for the order book, last and mark prices,
     /// plus clearing options, all surfaced through the Settings property.
     /// </summary>
-    public sealed class SymboltemMarketReplay : SymbolItem, IValidtaeParametrs
+    public sealed partial class SymboltemMarketReplay : SymbolItem, IValidtaeParametrs
     {
         #region Properties
 

@@ -93,10 +93,10 @@ public sealed class SymbolItemViewController : TemplateViewController
 		SymbolLookupViewController.SelectedSymbol = this.SymbolItem.Symbol;
 		 
 		RemoveButtonViewController.Initialize();
-		RemoveButtonViewController.Click += SettingsButtonViewControllerOnClick;
+		RemoveButtonViewController.Click += RemoveButtonViewControllerOnClick;
 
 		SettingsButtonViewController.Initialize();
-		SettingsButtonViewController.Click += RemoveButtonViewControllerOnClick;
+		SettingsButtonViewController.Click += SettingsButtonViewControllerOnClick;
 
 
 	}
@@ -118,9 +118,9 @@ public sealed class SymbolItemViewController : TemplateViewController
 	{
 		SymbolLookupViewController.ValueChanged -= OnSymbolChanged;
 		SymbolLookupViewController.Dispose();
-		RemoveButtonViewController.Click -= SettingsButtonViewControllerOnClick;
+		RemoveButtonViewController.Click -= RemoveButtonViewControllerOnClick;
 		RemoveButtonViewController.Dispose();
-		SettingsButtonViewController.Click -= RemoveButtonViewControllerOnClick;
+		SettingsButtonViewController.Click -= SettingsButtonViewControllerOnClick;
 		SettingsButtonViewController.Dispose();
 		base.Dispose();
 	}
