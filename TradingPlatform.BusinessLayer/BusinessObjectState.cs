@@ -10,4 +10,6 @@ public enum BusinessObjectState
     Fine = Real,
     Fabricated = Fake, // the heat map's name for a stand-in symbol made from saved info, not a connection's
     Disconnected,
+    // 046's Trading Simulator panel's name (h/sim)
+    Active = Real,
 }

@@ -23,6 +23,9 @@ public enum ConnectionDependencyBehavior
     IfAtLeastOneConnectionEstablished = Total,
     /// <summary>Depends on the listed connections, any of them (the synthetics screen: its synthetics' legs).</summary>
     AnyConnection = NonNull,
+    // 046's Market Replay / Trading Simulator panels: the listed connections (h/sim)
+    OnlyOnePluginInstance = NonNull,
+    ActiveConnectionsOnlyForStart = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

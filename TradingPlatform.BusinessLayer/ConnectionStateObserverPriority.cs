@@ -6,4 +6,6 @@ public enum ConnectionStateObserverPriority
     Low = 0,
     Normal = 5,
     High = 10,
+    // 046's Trading Simulator panel's name (h/sim)
+    Medium = Normal,
 }

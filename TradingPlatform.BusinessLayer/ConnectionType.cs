@@ -12,4 +12,8 @@ public enum ConnectionType
     Kraken = 100,
     Coinbase = 101,
     Deribit = 102,
+    // 046's Market Replay / Trading Simulator panels' names (h/sim)
+    Emulator = 103,
+    Zen = 104,
+    BluZen = 105,
 }

@@ -9,4 +9,6 @@ public enum TradingOperationStatus
     OK = Success, // the history exporter's name for an allowed rule check
     Succeeded = Success,
     Allow = Success, // the symbol details panel's name
+    // 046's Trading Simulator panel's name (h/sim)
+    Blocked = NotAllowed,
 }

@@ -25,4 +25,6 @@ public enum VisibilityMode
     Never = Hidden, // the chart tools' settings that are never shown
     HiddenByDefault = Hidden,
     Internal = HiddenInGUI, // kept in settings, not shown
+    // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
+    HideAll = HiddenInGUI,
 }

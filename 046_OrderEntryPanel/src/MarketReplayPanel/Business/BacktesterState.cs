@@ -8,5 +8,6 @@ internal enum BacktesterState
     Stopped = 0,
     Running = 1,
     Pause = 2,
-    Caching = 3
+    Caching = 3,
+    Initing = 4 // the panel shows it as an active replay; nothing sets it here (h/sim)
 }

@@ -267,7 +267,7 @@ namespace MarketReplayPanel.Business
                     }
                     if (connectionSettings.GetItemByName("quotesCachePath") is SettingItemString quotesCachePath)
                     {
-                        quotesCachePath.Value = Path.Combine(baseHistoryCachePath, "quotes_cache.bin");
+                        quotesCachePath.Value = Path.Combine(baseHistoryCachePath, $"{nameof(MarketReplayUtils.CacheHistorySingleFile)}.bin");
                     }
                     token.ThrowIfCancellationRequested();
 
