@@ -2,6 +2,8 @@ namespace TradingPlatform.BusinessLayer;
 
 public partial class Symbol
 {
-    /// <summary>The symbol's own history metadata (from its message); null where its connection's applies.</summary>
-    public HistoryMetadata HistoryMetadata { get; internal set; }
+    private HistoryMetadata historyMetadata;
+
+    /// <summary>The symbol's own history metadata (from its message), else its connection's.</summary>
+    public HistoryMetadata HistoryMetadata { get => this.historyMetadata ?? this.Connection?.HistoryMetaData; internal set => this.historyMetadata = value; }
 }

@@ -10,6 +10,16 @@ public partial class Symbol : IMessageBuilder<MessageSymbol>, IMessageBuilder<Da
     /// <summary>The symbol's volume-analysis metadata (none unless its vendor gave one).</summary>
     public VolumeAnalysisMetadata VolumeAnalysisMetadata { get; internal set; } = new();
 
+    /// <summary>The symbol's exchange: the connection's exchange of that id, else one made from the id (a vendor that
+    /// names no exchange gives its symbols one exchange, named after the connection).</summary>
+    private void UpdateExchange(MessageSymbol message)
+    {
+        this.ExchangeId = message.ExchangeId ?? this.ExchangeId;
+        string id = this.ExchangeId ?? this.ConnectionId ?? string.Empty;
+        this.Exchange = this.Connection?.BusinessObjects.Exchanges.FirstOrDefault(e => e.Id == id)
+            ?? (this.Exchange?.Id == id ? this.Exchange : new Exchange { Id = id, ExchangeName = this.ExchangeId ?? this.Connection?.Name ?? id, ConnectionId = this.ConnectionId });
+    }
+
     MessageSymbol IMessageBuilder<MessageSymbol>.BuildMessage() => new(this.Id)
     {
         Name = this.Name,

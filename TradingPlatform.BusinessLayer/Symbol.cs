@@ -92,6 +92,7 @@ public partial class Symbol
         this.TickSize = message.TickSize;
         this.VariableTickList = message.VariableTickList;
         this.HistoryMetadata = message.HistoryMetadata;
+        this.UpdateExchange(message);
         this.DeltaCalculationType = message.DeltaCalculationType;
         this.AllowCalculateRealtimeTrades = message.AllowCalculateRealtimeTrades;
         this.AllowCalculateRealtimeTicks = message.AllowCalculateRealtimeTicks;
