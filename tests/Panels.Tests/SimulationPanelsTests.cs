@@ -82,8 +82,10 @@ public class SimulationPanelsTests
             Thread.Sleep(600);
             Assert.Equal(paused, replay.Vendor.ServerTime);
 
-            Headless.Raise(browser, "forwardtext");
-            WaitFor(() => replay.Vendor.ServerTime > paused, "one step");
+            // each step plays one quote (a bar's book and trade quotes share times, so a few steps move the time on)
+            for (int i = 0; i < 8 && replay.Vendor.ServerTime == paused; i++, Thread.Sleep(300))
+                Headless.Raise(browser, "forwardtext");
+            Assert.True(replay.Vendor.ServerTime > paused);
         }
         finally
         {
