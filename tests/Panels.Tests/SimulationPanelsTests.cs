@@ -47,6 +47,14 @@ public class SimulationSourceVendor : Vendor
     public static SimulationSourceVendor Feed => (SimulationSourceVendor)connection.Value.Vendor;
 }
 
+/// <summary>The simulation panels add connections with accounts of their own, which other panels would take as their
+/// default account: these tests run alone, after the others.</summary>
+[CollectionDefinition(nameof(SimulationPanelsTests), DisableParallelization = true)]
+public class SimulationPanelsCollection
+{
+}
+
+[Collection(nameof(SimulationPanelsTests))]
 public class SimulationPanelsTests
 {
     private static object Shared(Type panel, string field) => panel.GetField(field, BindingFlags.NonPublic | BindingFlags.Static)!.GetValue(null)!;
@@ -60,6 +68,10 @@ public class SimulationPanelsTests
         var panel = PanelTests.Open<MarketReplayPanel.MarketReplayPanel>("MarketReplayPanel");
         var browser = panel.Window.Browser;
         var player = Shared(typeof(MarketReplayPanel.MarketReplayPanel), "historyPlayer");
+        // every Market Replay panel listens to the one shared player from its constructor on; those the host test made
+        // and never put in a window (no controls) are dropped, as a closed panel drops itself on Dispose
+        var stateChanged = player.GetType().GetField("StateChanged", BindingFlags.NonPublic | BindingFlags.Instance)!;
+        stateChanged.SetValue(player, ((Action)stateChanged.GetValue(player))!.GetInvocationList().Where(h => h.Target == panel).Cast<Action>().Aggregate((a, b) => a + b));
 
         Headless.Raise(browser, "add_symbol_to_enviromenttext");
         var row = Assert.Single((SymbolItem[])Get(player, "SymbolItems"));
