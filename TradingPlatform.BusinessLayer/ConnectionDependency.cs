@@ -28,6 +28,9 @@ public enum ConnectionDependencyBehavior
     AnyConnection = NonNull,
     /// <summary>Needs any one connection established (the account overview panel).</summary>
     RequireAtLeastOneConnected = Total,
+    // 046's Market Replay / Trading Simulator panels: the listed connections (h/sim)
+    OnlyOnePluginInstance = NonNull,
+    ActiveConnectionsOnlyForStart = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

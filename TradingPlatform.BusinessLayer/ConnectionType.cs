@@ -11,4 +11,12 @@ public enum ConnectionType
     // the symbol lookup sorts these kinds first
     Crypto,
     Forex,
+    // exchanges 007's symbol lookup filters out of a replay (h/sim)
+    Kraken = 100,
+    Coinbase = 101,
+    Deribit = 102,
+    // 046's Market Replay / Trading Simulator panels' names (h/sim)
+    Emulator = 103,
+    Zen = 104,
+    BluZen = 105,
 }

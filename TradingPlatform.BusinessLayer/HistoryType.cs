@@ -23,4 +23,7 @@ public enum HistoryType
     DOM_Quotes = BidAsk, // the CSV import's name for quotes history
     // names 035's QUAREVIA vendor uses
     Quote = BidAsk,
+    // 007's simulation controls' names (h/sim)
+    Trades = Last,
+    OpenInterest = 8,
 }

@@ -13,4 +13,7 @@ public enum TradingOperationStatus
     Allow = Success, // the symbol details panel's name,
     Refused = NotAllowed, // the orders panel's names (h/orders)
     Ok = Success,
+    Allow = Success, // the symbol details panel's name
+    // 046's Trading Simulator panel's name (h/sim)
+    Blocked = NotAllowed,
 }

@@ -37,4 +37,6 @@ public enum VisibilityMode
     HiddenAlways = Hidden,
     Simplified = Simple,
     All = ALL,
+    // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
+    HideAll = HiddenInGUI,
 }

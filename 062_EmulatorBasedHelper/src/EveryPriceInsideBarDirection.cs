@@ -14,4 +14,8 @@ public enum EveryPriceInsideBarDirection
     ByBarType = ByBarDirection, // the names 007's every-price quote makers use
     DownUpDown = FromLowToHigh,
     UpDownUp = FromHighToLow,
+    // 007's simulation controls' names (h/sim)
+    UpDown = 10,
+    DownUp = 11,
+    Random = 12,
 }
