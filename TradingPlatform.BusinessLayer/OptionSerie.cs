@@ -1,9 +1,11 @@
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Serialization;
 
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>One expiration of an underlier's options on a connection, as the vendor lists it.</summary>
-public class OptionSerie
+/// <summary>One expiration of an underlier's options on a connection, as the vendor lists it; a symbol's series (its
+/// vendor names it by id) gives its vendor message for a replay's snapshot.</summary>
+public partial class OptionSerie : IMessageBuilder<MessageOptionSerie>
 {
     public string Id { get; }
     public string Name { get; }
@@ -29,22 +31,12 @@ public class OptionSerie
         this.ExpirationDate = message.ExpirationDate;
     }
 
-    public override string ToString() => this.VisualName;
-using TradingPlatform.BusinessLayer.Serialization;
-
-namespace TradingPlatform.BusinessLayer;
-
-/// <summary>The option series a symbol belongs to (its vendor names it by id); it shows as its id and gives its vendor
-/// message for a replay's snapshot.</summary>
-public partial class OptionSerie : IMessageBuilder<MessageOptionSerie>
-{
-    public string Id { get; }
-
-    public OptionSerie(string id) => this.Id = id;
+    /// <summary>A series known by its id only (a symbol's).</summary>
+    public OptionSerie(string id) => this.Id = this.Name = id;
 
     public static implicit operator OptionSerie(string id) => id == null ? null : new OptionSerie(id);
 
-    public MessageOptionSerie BuildMessage() => new() { Id = this.Id, Name = this.Id };
+    public MessageOptionSerie BuildMessage() => new() { Id = this.Id, Name = this.Name, UnderlierId = this.UnderlierId, ExchangeId = this.ExchangeId, ExpirationDate = this.ExpirationDate };
 
-    public override string ToString() => this.Id;
+    public override string ToString() => this.VisualName;
 }

@@ -18,6 +18,5 @@ public enum OrderTypeUsage
     CreateOrder = Order,
     SLTP = Position, // the orders panel's name for order types that can close a position (h/orders)
     // the chart trading tools' names (h/charta)
-    Regular = Order,
     Brackets = Position,
 }

@@ -2,7 +2,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>What the symbol lookup shows of a symbol: its exchange, its vendor group, whether it has options or futures.</summary>
+/// <summary>What the symbol lookup shows of a symbol (its exchange: Symbol.Sim.cs): its vendor group, whether it has options or futures.</summary>
 public partial class Symbol
 {
     private string groupId;
@@ -21,9 +21,6 @@ public partial class Symbol
 
     private void UpdateLookupDetails(MessageSymbol message)
     {
-        this.ExchangeId = message.ExchangeId;
-        if (message.ExchangeId != null)
-            this.Exchange = this.Connection?.BusinessObjects.Exchanges.FirstOrDefault(e => e.Id == message.ExchangeId) ?? this.Exchange;
         this.AvailableOptions = message.AvailableOptions;
         this.AvailableFutures = message.AvailableFutures;
         this.groupId = message.GroupId;

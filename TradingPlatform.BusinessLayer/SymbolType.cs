@@ -52,6 +52,6 @@ public enum SymbolType
     CryptoFutures = CryptoFuture,
     Derivative = Futures,
     Commodity = Commodities,
-    Spread = 130,
+    Spread = 132,
     Bundle,
 }
