@@ -3,9 +3,6 @@ namespace TradingPlatform.BusinessLayer;
 /// <summary>Helpers the order entry panels call (046).</summary>
 public static class OrderEntryExtensions
 {
-    /// <summary>A time in force as the order screens show it (no expiration).</summary>
-    public static string Format(this TimeInForce timeInForce) => timeInForce.ToString();
-
     /// <summary>A time typed in the platform's selected time zone, in UTC.</summary>
     public static DateTime FromSelectedTimeZoneToUtc(this DateTime time) => Core.Instance.TimeUtils.ConvertFromSelectedTimeZoneToUTC(time);
 

@@ -10,10 +10,9 @@ public enum TradingOperationStatus
     Allowed = Success,
     OK = Success, // the history exporter's name for an allowed rule check
     Succeeded = Success,
-    Allow = Success, // the symbol details panel's name,
+    Allow = Success, // the symbol details panel's name
     Refused = NotAllowed, // the orders panel's names (h/orders)
     Ok = Success,
-    Allow = Success, // the symbol details panel's name
     // 046's Trading Simulator panel's name (h/sim)
     Blocked = NotAllowed,
 }

@@ -17,15 +17,6 @@ public partial class Table
 
 public partial class Table
 {
-    private Action deletePressed;
-
-    /// <summary>The Delete key was pressed in the grid (the watchlist removes its selected symbols).</summary>
-    public event Action DeletePressed
-    {
-        add => deletePressed += value;
-        remove => deletePressed -= value;
-    }
-
     /// <summary>Unselects every row.</summary>
     public void ClearSelection()
     {

@@ -484,10 +484,6 @@ public partial class Table
                 Scroll(scrollRange);
                 ev.Handled = true;
                 break;
-            case NativeKey.Delete when deletePressed != null:
-                deletePressed();
-                ev.Handled = true;
-                break;
         }
         bg.IsDirty = true;
     }
