@@ -45,8 +45,7 @@ public class PanelTests
     public void FxCell_buy_places_a_market_order_through_the_core()
     {
         var symbol = TestMarket.AddSymbol("EURUSD", 1.1000, 1.1002);
-        var panel = Open<FxCellPanel.FxCellPanel>("FxCellPanel");
-        panel.CurrentSymbol = symbol;
+        var panel = Open<FxCellPanel.FxCellPanel>("FxCellPanel", new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, symbol }, { PluginSettingsPredefinedKeys.AccountParameter, Core.Instance.Accounts.First(a => a.Id == PanelsTestVendor.ACCOUNT_ID) } });
 
         Assert.Equal(2, symbol.Spread);
         Assert.Equal(PanelsTestVendor.ACCOUNT_ID, panel.CurrentAccount?.Id);
@@ -65,8 +64,7 @@ public class PanelTests
     public void FxCell_sell_sends_nothing_while_trading_is_strictly_disabled()
     {
         var symbol = TestMarket.AddSymbol("GBPUSD", 1.2500, 1.2503);
-        var panel = Open<FxCellPanel.FxCellPanel>("FxCellPanel");
-        panel.CurrentSymbol = symbol;
+        var panel = Open<FxCellPanel.FxCellPanel>("FxCellPanel", new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, symbol }, { PluginSettingsPredefinedKeys.AccountParameter, Core.Instance.Accounts.First(a => a.Id == PanelsTestVendor.ACCOUNT_ID) } });
 
         Core.Instance.TradingStatus = TradingStatus.StrictlyDisabled;
         try

@@ -1,3 +1,4 @@
+using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.VerticalTable;
 
 namespace Panels.Tests;
@@ -8,9 +9,7 @@ public class SymbolDetailsPanelTests
     public void The_selected_symbol_shows_its_fields()
     {
         var symbol = TestMarket.AddSymbol("SD", 1.5, 1.6);
-        var panel = TablePanelHost.Open<SymbolDetailsPanel.SymbolDetailsPanel>("SymbolDetailsPanel");
-        panel.CurrentSymbol = symbol;
-        panel.Populate();
+        var panel = TablePanelHost.Open<SymbolDetailsPanel.SymbolDetailsPanel>("SymbolDetailsPanel", new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, symbol } });
 
         object Value(string key) => Assert.Single(panel.Table.RowsArray, r => (r.item as VerticalTableItem)?.InfoKey == key).item.GetCellValue(1).Item1;
         Assert.Equal(symbol.Name, Value("Name"));
