@@ -1196,7 +1196,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
         }
 
-        private void RenderStackedZoneData(Graphics gr, ChartWindow window, ImbalanceData stacked, Brush brush, double shift, int levelHeight, int bottom)
+        private void RenderStackedZoneData(Graphics gr, ChartWindow window, ImbalanceZones.ImbalanceZone stacked, Brush brush, double shift, int levelHeight, int bottom)
         {
             // The zone is widened by levelHeight, which is half a level as called from Draw, above
             // the top and below the bottom. The height is at least 2 pixels, so one-level zones
