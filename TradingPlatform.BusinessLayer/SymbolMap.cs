@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// Maps a tradable symbol to other symbols that serve its data (quotes, tick/minute/day history, volume analysis), e.g.
 /// a thinly traded contract shown with the quotes of a liquid one.
 /// </summary>
-public class SymbolMap
+public class SymbolMap : IUniqueID
 {
     public string Id { get; }
     public bool IsActive { get; set; } = true;
@@ -42,4 +42,13 @@ public class SymbolMap
         this.DayHistorySymbol = state.DayHistorySymbol;
         this.VolumeAnalysisSymbol = state.VolumeAnalysisSymbol;
     }
+
+    /// <summary>The map's id (a table keeps its row under it).</summary>
+    public string UniqueId => this.Id;
+
+    /// <summary>The distinct symbols the map takes data from (quotes, histories, volume analysis), those that are set.</summary>
+    public List<Symbol> GetMappedSymbols() => new[] { this.QuotesSymbol, this.TickHistorySymbol, this.MinuteHistorySymbol, this.DayHistorySymbol, this.VolumeAnalysisSymbol }
+        .Where(s => s != null)
+        .Distinct()
+        .ToList();
 }

@@ -54,4 +54,6 @@ public enum SymbolType
     Commodity = Commodities,
     Spread = 132,
     Bundle,
+    /// <summary>The symbols a symbol map can be made for (the symbols mapping panel's lookup filter).</summary>
+    Mapping,
 }

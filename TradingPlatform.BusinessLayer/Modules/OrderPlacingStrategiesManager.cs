@@ -9,6 +9,11 @@ public sealed partial class OrderPlacingStrategiesManager
     private PlaceOrderStrategies.OrderPlacingStrategyInfo[] all = Array.Empty<PlaceOrderStrategies.OrderPlacingStrategyInfo>();
     private readonly List<OrderPlacingStrategy> created = new();
 
+    /// <summary>A strategy was created from the registry (the order placing strategies panel adds its row).</summary>
+    public event Action<OrderPlacingStrategy> StrategyCreated;
+    /// <summary>A created strategy was removed.</summary>
+    public event Action<OrderPlacingStrategy> StrategyRemoved;
+
     public PlaceOrderStrategies.OrderPlacingStrategyInfo[] All
     {
         get
@@ -57,12 +62,16 @@ public sealed partial class OrderPlacingStrategiesManager
         strategy.Key = info.Key;
         lock (this.locker)
             this.created.Add(strategy);
+        this.StrategyCreated?.Invoke(strategy);
         return strategy;
     }
 
     internal void Remove(OrderPlacingStrategy strategy)
     {
+        bool removed;
         lock (this.locker)
-            this.created.Remove(strategy);
+            removed = this.created.Remove(strategy);
+        if (removed)
+            this.StrategyRemoved?.Invoke(strategy);
     }
 }

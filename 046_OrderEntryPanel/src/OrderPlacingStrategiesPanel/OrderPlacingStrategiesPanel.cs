@@ -5,6 +5,8 @@ using System.Drawing;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Modules;
+using TradingPlatform.BusinessLayer.Utils;
+using static TradingPlatform.PresentationLayer.Renderers.Table.ControlType;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 using TradingPlatform.PresentationLayer.Renderers.Toolbar;
@@ -16,8 +18,11 @@ namespace OrderPlacingStrategiesPanel
     using static TradingPlatform.PresentationLayer.Plugins.NativeWindowParameters;
     using static TradingPlatform.PresentationLayer.Renderers.Table.ControlType;
 
-    public class OrderPlacingStrategiesPanel : TablePlugin
+    public partial class OrderPlacingStrategiesPanel : TablePlugin
     {
+        // The grid rows the panel lays out: auto-sized, or stretched (star) by their size.
+        private const bool Auto = true, Star = false;
+
         private TradingPlatform.PresentationLayer.Renderers.Table.Table logsTable;
 
         private OrderPlacingStrategy prevSelected;

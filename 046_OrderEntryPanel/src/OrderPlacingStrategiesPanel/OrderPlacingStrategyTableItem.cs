@@ -59,7 +59,7 @@ namespace OrderPlacingStrategiesPanel
             this.DataObject = placeOrderStrategy;
         }
 
-        public override (object value, string formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string formattedValue = null;
             object value = null;

@@ -6,7 +6,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using Point = System.Drawing.Point;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking;
@@ -102,7 +102,7 @@ namespace SymbolsMappingPanel
 			this.addSymbolsButton = new ToolBarRendererButtonItem
 			{
 				ContentType = ToolBarRendererButtonItemContentType.Text,
-				Font = Fonts.UbuntuBold10,
+				Font = Resources.Fonts.UbuntuBold10,
 				Padding = 5,
 				Height = 20,
 				TextCorrectionY = -2
@@ -112,7 +112,7 @@ namespace SymbolsMappingPanel
 			this.deleteAllButton = new ToolBarRendererButtonItem
 			{
 				ContentType = ToolBarRendererButtonItemContentType.Text,
-				Font = Fonts.UbuntuBold10,
+				Font = Resources.Fonts.UbuntuBold10,
 				Padding = 5,
 				Height = 20,
 				TextCorrectionY = -2,

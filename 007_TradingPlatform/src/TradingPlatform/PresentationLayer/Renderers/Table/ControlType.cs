@@ -42,6 +42,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>An editable text (the account overview panel's custom name).</summary>
         TextBox,
         /// <summary>A cell edited in place by its setting (the watchlist's comment cell, h/orders); a value of its own.</summary>
-        InPlace = 100
+        InPlace = 100,
+        /// <summary>An on/off switch (the symbols mapping panel's name).</summary>
+        Tumbler = CheckBox,
+        /// <summary>A flat button (the order placing strategies panel's name).</summary>
+        LightButton = Button
     }
 }

@@ -51,5 +51,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Numeral = Double,
         // the watchlist's names (h/orders)
         DateAndTime = DateTime,
+        // the symbols mapping panel's name
+        Default = String,
     }
 }
