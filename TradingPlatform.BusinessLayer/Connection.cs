@@ -195,6 +195,9 @@ public partial class Connection
                 case MessageTrade trade:
                     this.OnMessageTrade(trade);
                     break;
+                case MessageNewsHeadline news:
+                    this.OnMessageNews(news);
+                    break;
                 case MessageDealTicket dealTicket:
                     Core.Instance.Loggers.Log($"{dealTicket.Header}: {dealTicket.Text}", LoggingLevel.Info, this.Name);
                     break;

@@ -37,4 +37,8 @@ public enum ConnectionState
     Broken = 11,
     /// <summary>Some of the connections are connected, not all (046's control center's connections button).</summary>
     PartiallyConnected = 13,
+    // the news panel's names
+    CONNECTED = Connected,
+    DISCONNECTED = Disconnected,
+    RECONNECT_SUCCESS = Reconnected,
 }

@@ -8,4 +8,6 @@ public enum ConnectionStateObserverPriority
     High = 10,
     // 046's Trading Simulator panel's name (h/sim)
     Medium = Normal,
+    // the news panel's name
+    MEDIUM = Normal,
 }

@@ -18,6 +18,9 @@ public enum DateTimeRangeType
     LastTimeRange = Backward,
     BackInTime = Backward,
     CurrentTime = Current,
+    // the news panel's names: "Last hour"... (a period back from now), "Today" (the day holding now)
+    CURRENT = Backward,
+    UTC_DAY = Current,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

@@ -13,4 +13,6 @@ public enum SettingItemValueChangingBehavior
     // the chart files' names (h/charta)
     WithRecalculate = Immediately,
     ImmediatelyAfterEndEditOnly = OnLostFocus,
+    /// <summary>The editor changes no value: its owner applies values itself (the news panel's feed settings).</summary>
+    Forbidden = 4,
 }

@@ -20,6 +20,23 @@ public class PanelsTestVendor : Vendor
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
         => new List<OrderType> { new MarketOrderType(TimeInForce.Day, TimeInForce.GTC) };
 
+    /// <summary>The feed's headlines (the news panel's tests); a subscription's id, once subscribed.</summary>
+    public readonly List<MessageNewsHeadline> News = new();
+    public string NewsSubscribeId;
+
+    public override IEnumerable<MessageNewsHeadline> GetNews(GetNewsRequestParameters parameters)
+    {
+        lock (this.News)
+            return this.News.Where(n => n.CreationDate >= parameters.From && n.CreationDate <= parameters.To).ToList();
+    }
+
+    public override string GetNewsArticleContent(GetNewsArticleContentRequestParameters parameters)
+        => $"<p>{parameters.ArticleId} <a href=\"http://127.0.0.1/{parameters.ArticleId}\">source</a></p>";
+
+    public override void SubscribeNewsUpdates(SubscribeNewsRequestParameters parameters) => this.NewsSubscribeId = parameters.SubscribeId;
+
+    public void PushNews(MessageNewsHeadline headline) => this.PushMessage(headline);
+
     public void AddSymbol(string id, double bid, double ask)
     {
         this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.0001, LotSize = 100000, LotStep = 0.01, MinLot = 0.01, MaxLot = 100, HistoryType = HistoryType.BidAsk });
