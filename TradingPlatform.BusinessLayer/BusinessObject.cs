@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>An object of a connection (a symbol, an account): the id of the connection it came from.</summary>
-public abstract class BusinessObject
+public abstract partial class BusinessObject
 {
     public string ConnectionId => this.GetConnectionId();
 

@@ -19,7 +19,11 @@ public partial class Connection
     private void OnMessageRule(MessageRule rule)
         => this.rules[(rule.Name, rule.AccountId)] = rule.Value;
 
-    private void OnRequest(RequestParameters parameters) => this.NewRequest?.Invoke(this, new RequestEventArgs(parameters));
+    private void OnRequest(RequestParameters parameters)
+    {
+        this.NewRequest?.Invoke(this, new RequestEventArgs(parameters));
+        Core.Instance.OnNewRequest(this, parameters);
+    }
 
     private void OnPerformedRequest(RequestParameters parameters, object result)
         => this.NewPerformedRequest?.Invoke(this, new PerformedRequestEventArgs(parameters, result));

@@ -31,6 +31,7 @@ public enum ConnectionDependencyBehavior
     // 046's Market Replay / Trading Simulator panels: the listed connections (h/sim)
     OnlyOnePluginInstance = NonNull,
     ActiveConnectionsOnlyForStart = NonNull,
+    Disable = None, // the copy-trading panel's name (lct)
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

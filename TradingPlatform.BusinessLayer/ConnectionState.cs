@@ -37,4 +37,5 @@ public enum ConnectionState
     Broken = 11,
     /// <summary>Some of the connections are connected, not all (046's control center's connections button).</summary>
     PartiallyConnected = 13,
+    ConnectedBroken = Broken, // the copy-trading panel's name (lct)
 }

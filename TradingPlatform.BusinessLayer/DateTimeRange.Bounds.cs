@@ -18,6 +18,9 @@ public enum DateTimeRangeType
     LastTimeRange = Backward,
     BackInTime = Backward,
     CurrentTime = Current,
+    // the copy-trading panel's logs ranges (lct): the calendar period holding now; a period back from now
+    Relative = Current,
+    Absolute = Backward,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

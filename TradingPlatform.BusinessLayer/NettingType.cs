@@ -36,4 +36,7 @@ public enum NettingType
     Account_Immediate = 131,
     Account = 132,
     No = 133,
+    // the copy-trading panel's names (lct): one net position, an opposite order reduces it
+    NetOpposite = OnePosition,
+    NetOppositeTarget = OnePosition,
 }

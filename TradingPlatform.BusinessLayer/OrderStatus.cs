@@ -15,4 +15,5 @@ public enum OrderStatus
     Open = Opened,
     Unknown = Unspecified,
     PartlyFilled = PartiallyFilled,
+    PartialFilled = PartiallyFilled, // the copy-trading panel's name (lct)
 }

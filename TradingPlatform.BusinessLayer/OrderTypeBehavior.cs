@@ -12,4 +12,6 @@ public enum OrderTypeBehavior
     /// <summary>The plain order of one-click panels (no price given): a market order.</summary>
     Regular = Market,
     TrailingOrder = TrailingStop, // the positions panel's name (h/orders)
+    /// <summary>An order held until a price triggers it (the copy-trading panel, lct); a kind of its own.</summary>
+    TriggerByPrice = 10,
 }

@@ -19,4 +19,5 @@ public enum OrderTypeUsage
     SLTP = Position, // the orders panel's name for order types that can close a position (h/orders)
     // the chart trading tools' names (h/charta)
     Brackets = Position,
+    Create = Order, // the copy-trading panel's name (lct)
 }

@@ -7,4 +7,6 @@ public enum PriceMeasurement
     Offset,
     Price = Absolute, // 046's order entry: a bracket given as a price
     Relative = Offset,
+    // the copy-trading panel (lct): a bracket given as an amount of the account currency
+    CurrencyValue = 2,
 }

@@ -19,4 +19,5 @@ public enum RequestType
     SubscribeNews,
     // the name 035's QUAREVIA order types use
     NewOrder = PlaceOrder,
+    UpdateOrder = ModifyOrder, // the copy-trading panel's name (lct)
 }

@@ -21,6 +21,7 @@ public enum NonFixedListDownload
 {
     Default,
     NonFixedList,
+    DoNotDownload = Default, // the copy-trading panel's name (lct)
 }
 
 public sealed partial class Core

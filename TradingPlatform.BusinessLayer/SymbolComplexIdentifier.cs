@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A symbol named by its id (and the connection it belongs to).</summary>
-public class SymbolComplexIdentifier
+public partial class SymbolComplexIdentifier
 {
     public string SymbolId { get; set; }
     public string ConnectionId { get; set; }

@@ -39,4 +39,7 @@ public enum VisibilityMode
     All = ALL,
     // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
     HideAll = HiddenInGUI,
+    // the copy-trading panel (lct): its saved bots and symbol maps, kept in settings, not shown
+    AlwaysHidden = Hidden,
+    HiddenWithSettingsButton = HiddenInGUI,
 }

@@ -95,8 +95,11 @@ public partial class Binding
 
         if (e.Action == NotifyCollectionChangedAction.Reset)
         {
-            foreach (var removed in list.Cast<object>().ToList())
-                this.removeItemCallback?.Invoke(removed);
+            if (this.clearItemsCallback != null)
+                this.clearItemsCallback();
+            else
+                foreach (var removed in list.Cast<object>().ToList())
+                    this.removeItemCallback?.Invoke(removed);
             list.Clear();
             foreach (var item in (IEnumerable)sender)
                 list.Add(this.itemsFactory(item));

@@ -125,6 +125,8 @@ public partial class Binding : IDisposable
             if (toProperty.CanRead && Equals(toProperty.GetValue(to), value)) // a set-only property (a view controller's) is always set
                 return;
             toProperty.SetValue(to, value);
+            if (ReferenceEquals(to, this.target))
+                this.applyCallback?.Invoke();
         }
         finally
         {

@@ -43,7 +43,7 @@ namespace LocalCopyTradingPanel
         {
             base.Initialize();
 
-            this.viewModel = new LocalCopySymbolsMappingViewModel(onCancel: this.OnCancel);
+            this.viewModel = new LocalCopySymbolsMappingViewModel(closePluginAction: this.OnCancel);
             this.view = new LocalCopySymbolsMappingView(this.Window.Browser) { BindingContext = this.viewModel };
         }
 

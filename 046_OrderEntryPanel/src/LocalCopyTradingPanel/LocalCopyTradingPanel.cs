@@ -60,7 +60,7 @@ namespace LocalCopyTradingPanel
 
         public override Size DefaultSize => new Size(this.UnitSize.Width * 3, this.UnitSize.Height * 2);
 
-        protected override Table.TableItem AssociatedTableItem => new LocalCopyTradingTableItem();
+        protected override TableItem AssociatedTableItem => new LocalCopyTradingTableItem();
 
         public override IList<SettingItem> Settings
         {

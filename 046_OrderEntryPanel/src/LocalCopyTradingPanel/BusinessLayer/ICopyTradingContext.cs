@@ -15,7 +15,7 @@ internal interface ICopyTradingContext
     public string ConnectionId { get; }
     public Connection Connection { get; }
     public Account Account { get; }
-    public bool IsRelatedTradingObject(TradingObject tradingObject);
+    public bool IsRelatedTradingObject(ITradingObject tradingObject);
     public ICopyTradingSymbolsMapper SymbolsMapper { get; }
     /// <summary>
     /// Keyed by order id; entries are written through UpdateOrderState on the bot context.

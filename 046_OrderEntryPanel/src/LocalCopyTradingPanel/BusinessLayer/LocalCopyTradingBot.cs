@@ -109,7 +109,7 @@ internal class LocalCopyTradingBot : LocalCopyTradingEntity, IUniqueID, ICopyTra
 	{
 		UniqueId = Guid.NewGuid().ToShortString();
 		Dependencies = [];
-		SymbolsMapper = new CopyTradingSymbolsMapper();
+		SymbolsMapper = new CopyTradingSymbolsMapper(null);
 
 		copySettings = new LocalCopyTradingBotSettings();
 

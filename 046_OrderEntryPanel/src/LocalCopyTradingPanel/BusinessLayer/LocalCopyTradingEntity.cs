@@ -194,7 +194,7 @@ public abstract class LocalCopyTradingEntity : BindableEntity, ICustomizable, ID
     /// </summary>
     /// <param name="tradingObject">Trading object instance.</param>
     /// <returns>True if trading object related with this entity otherwise false.</returns>
-    public bool IsRelatedTradingObject(TradingObject tradingObject)
+    public bool IsRelatedTradingObject(ITradingObject tradingObject)
     {
         if (tradingObject is null)
         {

@@ -11,5 +11,8 @@ public enum LocalCopyTradingQuantityMode
     [Description("Percentage")]
     Percentage,
     [Description("Multiplier")]
-    Multiplier
+    Multiplier,
+    /// <summary>Quantities not compared (the synchronizer's positions match by side and symbol); no screen offers it.</summary>
+    [Description("Disabled")]
+    Disabled
 }

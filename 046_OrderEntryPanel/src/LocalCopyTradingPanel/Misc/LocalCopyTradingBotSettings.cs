@@ -26,8 +26,8 @@ public class LocalCopyTradingBotSettings: ICustomizable
     /// Visibility relations keyed on the algorithm type setting, so only options for the selected
     /// algorithm are shown.
     /// </summary>
-    private static readonly SettingItemRelation requestsCopyingRelation = new SettingItemRelationVisibility(ALGORITHM_TYPE, (int)LocalCopyTradingAlgorithmType.RequestsCopying);
-    private static readonly SettingItemRelation portfolioCopyingRelation = new SettingItemRelationVisibility(ALGORITHM_TYPE, (int)LocalCopyTradingAlgorithmType.PortfolioCopying);
+    private static readonly SettingItemRelation requestsCopyingRelation = new SettingItemRelationVisibility(ALGORITHM_TYPE, (int)CopyTradingAlgorithmType.RequestCopying);
+    private static readonly SettingItemRelation portfolioCopyingRelation = new SettingItemRelationVisibility(ALGORITHM_TYPE, (int)CopyTradingAlgorithmType.PortfolioCopying);
 
     public bool PostSynchronizationEnabled { get; private set; }
 

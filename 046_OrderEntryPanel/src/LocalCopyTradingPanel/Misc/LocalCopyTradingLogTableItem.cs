@@ -39,7 +39,7 @@ public class LocalCopyTradingLogTableItem : TableItem
         DataObject = loggerEvent;
     }
 
-    public override (dynamic value, string formattedValue) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
+    public override (dynamic value, string formatted) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
     {
         string formattedValue = null;
 

@@ -50,7 +50,7 @@ internal class LocalCopyTradingTableItem : TableItem
         DataObject = bot;
     }
 
-    public override (dynamic value, string formattedValue) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
+    public override (dynamic value, string formatted) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
     {
         string formattedValue = null;
 

@@ -179,7 +179,7 @@ internal class OrderHistoryObserver : Dictionary<string, List<OrderHistory>>
                && x.TimeInForce.Equals(y.TimeInForce)
                && x.ExpirationTime.Equals(y.ExpirationTime)
                && Equals(x.GroupId, y.GroupId)
-               && EqualityComparer<AdditionalInfoCollection>.Default.Equals(x.AdditionalInfo, y.AdditionalInfo)
+               && EqualityComparer<string>.Default.Equals(x.AdditionalInfo, y.AdditionalInfo)
                && slTpListComparer.Equals(x.StopLossItems.ToList(), y.StopLossItems.ToList())
                && slTpListComparer.Equals(x.TakeProfitItems.ToList(), y.TakeProfitItems.ToList());
 

@@ -6,7 +6,7 @@ using System.Linq;
 
 using TradingPlatform.BusinessLayer;
 
-using LocalCopyTradingPanel.Misc.Extensions;
+using global::LocalCopyTradingPanel.Misc.Extensions;
 
 /// <summary>
 /// Keeps recent request parameters so an order update can be traced back to the request that caused

@@ -1,9 +1,9 @@
 namespace LocalCopyTradingPanel.Views;
 
 using System.Collections.ObjectModel;
-using LocalCopyTradingPanel.BusinessLayer.SymbolsMapping;
-using LocalCopyTradingPanel.BusinessLayer.SymbolsMapping.Table;
-using LocalCopyTradingPanel.Models;
+using global::LocalCopyTradingPanel.BusinessLayer.SymbolsMapping;
+using global::LocalCopyTradingPanel.BusinessLayer.SymbolsMapping.Table;
+using global::LocalCopyTradingPanel.Models;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.DataBinding;
 using TradingPlatform.BusinessLayer.DataBinding.Converters;

@@ -232,7 +232,7 @@ internal abstract class CopyTradingAlgorithm : IDisposable
 
         // Values are taken from the lead request's additional parameters, with locked settings
         // overwritten too.
-        additionalSettings.UpdateValues(parentRequest.AdditionalParameters, checkIsLocked: false);
+        additionalSettings.UpdateValues(parentRequest.AdditionalParameters);
 
         currentRequest.AdditionalParameters = additionalSettings;
     }

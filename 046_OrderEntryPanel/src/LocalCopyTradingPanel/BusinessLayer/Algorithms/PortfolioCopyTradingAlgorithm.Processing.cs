@@ -434,7 +434,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
 
             var request = new CancelOrderRequestParameters
             {
-                Order = order,
+                Order = order as Order,
                 SendingSource = GetSendingSource()
             };
 

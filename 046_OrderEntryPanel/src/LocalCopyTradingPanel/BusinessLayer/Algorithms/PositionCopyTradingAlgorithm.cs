@@ -5,7 +5,6 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using LocalCopyTradingPanel.BusinessLayer.Synchronization;
-using LocalCopyTradingPanel.BusinessLayer.Utils;
 using LocalCopyTradingPanel.Misc.Extensions;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;

@@ -497,7 +497,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
 
             var cancelOrderParameters = new CancelOrderRequestParameters
             {
-                Order = order,
+                Order = order as Order,
                 SendingSource = GetSendingSource()
             };
 

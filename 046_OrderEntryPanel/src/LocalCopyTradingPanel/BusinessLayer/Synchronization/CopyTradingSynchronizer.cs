@@ -9,6 +9,7 @@ using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using static LocalCopyTradingPanel.Misc.Extensions.ArrayExtensions;
 
 namespace LocalCopyTradingPanel.BusinessLayer.Synchronization;
@@ -107,7 +108,7 @@ internal class CopyTradingSynchronizer
         context.LinkedOrders.Link(parentOrderId, childOrderId);
     }
 
-    public void UnlinkOrders(string parentOrderId, string childOrderId, bool isForced)
+    public void UnlinkOrders(string parentOrderId, string childOrderId, bool isForced = false)
     {
         if (string.IsNullOrEmpty(parentOrderId) || string.IsNullOrEmpty(childOrderId))
         {

@@ -1,6 +1,6 @@
 namespace LocalCopyTradingPanel.Misc.Extensions;
 
-using LocalCopyTradingPanel.Misc;
+using global::LocalCopyTradingPanel.Misc;
 
 using TradingPlatform.BusinessLayer;
 

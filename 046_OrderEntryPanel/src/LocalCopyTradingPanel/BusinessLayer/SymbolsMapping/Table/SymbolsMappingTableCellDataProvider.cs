@@ -42,7 +42,8 @@ namespace LocalCopyTradingPanel.BusinessLayer.SymbolsMapping.Table
 								return new ChildSymbolViewController(
 									browser,
 									parentId,
-									"childSymbol");
+									"childSymbol",
+									symbolMapModel.ChildSymbol?.ConnectionId);
 							}
 						},
 						BindingContext = symbolMapModel
