@@ -101,6 +101,18 @@ namespace LocalCopyTradingPanel
             }
         }
 
+        public override void Initialize()
+        {
+            base.Initialize();
+
+            // Nothing made the panel's view model and view (Dispose and the settings use them): the base table shows the
+            // bots, a second table the selected bot's log; keys go to the table last clicked.
+            this.viewModel = new LocalCopyTradingViewModel();
+            this.view = new LocalCopyTradingView(this.Window, this.table, new Table(this.Window)) { BindingContext = this.viewModel };
+            this.table.CellClicked += ChangeFocusedTable;
+            this.view.LogsTable.CellClicked += ChangeFocusedTable;
+        }
+
         public override void Localize()
         {
             base.Localize();

@@ -1,0 +1,207 @@
+using LocalCopyTradingPanel.BusinessLayer;
+using LocalCopyTradingPanel.BusinessLayer.SymbolsMapping;
+using LocalCopyTradingPanel.Models;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace Panels.Tests;
+
+/// <summary>A broker with a master and a follower account: market orders fill at once into one net position per
+/// account and symbol; closing reduces it.</summary>
+public class CopyTradingTestVendor : Vendor
+{
+    public const string VENDOR_NAME = "Copy trading test vendor";
+    public readonly List<PlaceOrderRequestParameters> Placed = new();
+    private readonly Dictionary<(string Account, string Symbol), (Side Side, double Quantity)> positions = new();
+    private int lastId;
+
+    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
+
+    public override IList<MessageAccount> GetAccounts(CancellationToken token)
+        => new List<MessageAccount> { new() { AccountId = "MASTER", AccountName = "MASTER", Balance = 100000 }, new() { AccountId = "FOLLOWER", AccountName = "FOLLOWER", Balance = 100000 } };
+
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType> { new MarketOrderType(TimeInForce.Day) };
+
+    public void AddSymbol(string id)
+    {
+        this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.0001, LotSize = 100000, LotStep = 0.01, MinLot = 0.01, MaxLot = 100, HistoryType = HistoryType.BidAsk });
+        this.PushMessage(new Quote(id, 1.1, 1, 1.1002, 1, DateTime.UtcNow));
+    }
+
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+    {
+        lock (this.Placed)
+            this.Placed.Add(parameters);
+        this.Fill(parameters.AccountId, parameters.SymbolId, parameters.Side, parameters.Quantity);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, "O" + Interlocked.Increment(ref this.lastId));
+    }
+
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
+    {
+        var position = parameters.Position;
+        this.Fill(position.Account.Id, position.Symbol.Id, position.Side == Side.Buy ? Side.Sell : Side.Buy, parameters.CloseQuantity);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, null);
+    }
+
+    private void Fill(string account, string symbol, Side side, double quantity)
+    {
+        string id = $"{account}-{symbol}";
+        (Side Side, double Quantity) next;
+        lock (this.positions)
+        {
+            var current = this.positions.GetValueOrDefault((account, symbol));
+            double signed = (current.Side == Side.Sell ? -current.Quantity : current.Quantity) + (side == Side.Sell ? -quantity : quantity);
+            next = (signed < 0 ? Side.Sell : Side.Buy, Math.Round(Math.Abs(signed), 8));
+            this.positions[(account, symbol)] = next;
+        }
+        if (next.Quantity == 0)
+            this.PushMessage(new MessageClosePosition { PositionId = id });
+        else
+            this.PushMessage(new MessageOpenPosition(symbol) { PositionId = id, AccountId = account, Side = next.Side, Quantity = next.Quantity, OpenPrice = 1.1, OpenTime = DateTime.UtcNow });
+    }
+}
+
+public class LocalCopyTradingPanelTests
+{
+    private record Market(Connection Connection, CopyTradingTestVendor Vendor, Account Master, Account Follower);
+
+    /// <summary>A connection of its own per test (a bot's position copying closes the follower's other positions).</summary>
+    private static Market NewMarket()
+    {
+        _ = TestMarket.Connection; // the core initialised once
+        Headless.InstallApplication();
+        var info = new ConnectionInfo { Name = "Copy trading " + Guid.NewGuid().ToString("N")[..6], VendorName = CopyTradingTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true };
+        var connection = Core.Instance.Connections.CreateConnection(info);
+        connection.Connect();
+        Assert.True(connection.Connected);
+        var accounts = connection.BusinessObjects.Accounts;
+        return new Market(connection, (CopyTradingTestVendor)connection.Vendor, accounts.Single(a => a.Id == "MASTER"), accounts.Single(a => a.Id == "FOLLOWER"));
+    }
+
+    private static Symbol AddSymbol(Market market, string name)
+    {
+        string id = name + Guid.NewGuid().ToString("N")[..6];
+        market.Vendor.AddSymbol(id);
+        return market.Connection.BusinessObjects.GetSymbol(id);
+    }
+
+    /// <summary>A bot as the bot screen makes one: the master account and one follower with a quantity multiplier,
+    /// added to the panel's manager (which starts its default algorithm, position copying).</summary>
+    private static LocalCopyTradingBot NewBot(Market market, double multiplier)
+    {
+        var bot = new LocalCopyTradingBot { Name = "Bot " + Guid.NewGuid().ToString("N")[..6], ConnectionId = market.Connection.Id, Account = market.Master };
+        var follower = new LocalCopyTradingDependency(bot)
+        {
+            ConnectionId = market.Connection.Id, Account = market.Follower, QuantityMode = LocalCopyTradingQuantityMode.Multiplier, QuantityMultiplier = multiplier, IsActive = true
+        };
+        bot.Dependencies = [follower];
+        LocalCopyTradingManager.Instance.Add(bot);
+        return bot;
+    }
+
+    private static void Buy(Market market, Symbol symbol, double quantity)
+        => Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = symbol, Account = market.Master, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = quantity
+        }).Status);
+
+    private static Position FollowerPosition(Market market, Symbol symbol, double quantity)
+    {
+        for (int i = 0; i < 100; i++)
+        {
+            if (Core.Instance.Positions.FirstOrDefault(p => Equals(p.Account, market.Follower) && p.Symbol == symbol && p.Quantity >= quantity) is { } found)
+                return found;
+            Thread.Sleep(50);
+        }
+        return Core.Instance.Positions.FirstOrDefault(p => Equals(p.Account, market.Follower) && p.Symbol == symbol);
+    }
+
+    [Fact]
+    public void A_started_bot_copies_the_master_position_to_the_follower_scaled_by_its_multiplier()
+    {
+        var market = NewMarket();
+        var symbol = AddSymbol(market, "EURUSD");
+        var bot = NewBot(market, 2);
+        try
+        {
+            bot.IsActive = true; // asks to synchronize all positions: the host's message box answers Yes
+            Buy(market, symbol, 0.5);
+
+            var position = FollowerPosition(market, symbol, 1);
+            Assert.NotNull(position);
+            Assert.Equal(Side.Buy, position.Side);
+            Assert.Equal(1, position.Quantity, 6);
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
+
+    [Fact]
+    public void A_mapped_symbol_is_copied_as_the_follower_symbol_it_is_mapped_to()
+    {
+        var market = NewMarket();
+        var parent = AddSymbol(market, "XAUUSD");
+        var child = AddSymbol(market, "GOLD");
+        var bot = NewBot(market, 1);
+        try
+        {
+            // as the symbols mapping screen saves a map: the parent symbol keyed by its complex id
+            ((CopyTradingSymbolsMapper)bot.SymbolsMapper).SetSymbolsMap(new Dictionary<SymbolComplexIdentifier, LocalCopySymbolMap>
+            {
+                [parent.ComplexId] = new() { Enabled = true, ParentSymbol = parent, ChildSymbol = child }
+            });
+            bot.IsActive = true;
+            Buy(market, parent, 0.3);
+
+            var position = FollowerPosition(market, child, 0.3);
+            Assert.NotNull(position);
+            Assert.Equal(0.3, position.Quantity, 6);
+            Assert.DoesNotContain(Core.Instance.Positions, p => Equals(p.Account, market.Follower) && p.Symbol == parent);
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
+
+    [Fact]
+    public void A_stopped_bot_copies_nothing()
+    {
+        var market = NewMarket();
+        var symbol = AddSymbol(market, "EURUSD");
+        var bot = NewBot(market, 2);
+        try
+        {
+            Buy(market, symbol, 0.5);
+            Thread.Sleep(1000);
+
+            Assert.Single(market.Vendor.Placed);
+            Assert.DoesNotContain(Core.Instance.Positions, p => Equals(p.Account, market.Follower));
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
+
+    [Fact]
+    public void The_copy_trading_panel_lists_the_bots_and_shows_a_bots_log()
+    {
+        var market = NewMarket();
+        var bot = NewBot(market, 1);
+        try
+        {
+            var panel = TablePanelHost.Open<LocalCopyTradingPanel.LocalCopyTradingPanel>("LocalCopyTradingPanel");
+            Assert.Contains(panel.Table.RowsArray, r => r.item.DataObject == bot);
+            bot.IsActive = true; // the bot logs its start
+            Assert.Contains(bot.LoadLogsHistory(DateTime.UtcNow.AddMinutes(-1), DateTime.UtcNow.AddMinutes(1)), e => e.Event == "Bot has been started");
+            panel.Dispose();
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
+}
