@@ -1,5 +1,6 @@
 using LocalCopyTradingPanel.BusinessLayer;
 using LocalCopyTradingPanel.BusinessLayer.SymbolsMapping;
+using LocalCopyTradingPanel.Misc;
 using LocalCopyTradingPanel.Models;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
@@ -7,7 +8,7 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace Panels.Tests;
 
 /// <summary>A broker with a master and a follower account: market orders fill at once into one net position per
-/// account and symbol; closing reduces it.</summary>
+/// account and symbol; closing reduces it; limit orders stay working until cancelled.</summary>
 public class CopyTradingTestVendor : Vendor
 {
     public const string VENDOR_NAME = "Copy trading test vendor";
@@ -20,7 +21,8 @@ public class CopyTradingTestVendor : Vendor
     public override IList<MessageAccount> GetAccounts(CancellationToken token)
         => new List<MessageAccount> { new() { AccountId = "MASTER", AccountName = "MASTER", Balance = 100000 }, new() { AccountId = "FOLLOWER", AccountName = "FOLLOWER", Balance = 100000 } };
 
-    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType> { new MarketOrderType(TimeInForce.Day) };
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+        => new List<OrderType> { new MarketOrderType(TimeInForce.Day), new LimitOrderType(TimeInForce.Day) };
 
     public void AddSymbol(string id)
     {
@@ -32,9 +34,27 @@ public class CopyTradingTestVendor : Vendor
     {
         lock (this.Placed)
             this.Placed.Add(parameters);
-        this.Fill(parameters.AccountId, parameters.SymbolId, parameters.Side, parameters.Quantity);
-        return TradingOperationResult.CreateSuccess(parameters.RequestId, "O" + Interlocked.Increment(ref this.lastId));
+        string id = "O" + Interlocked.Increment(ref this.lastId);
+        if (parameters.OrderTypeId == OrderType.Market)
+            this.Fill(parameters.AccountId, parameters.SymbolId, parameters.Side, parameters.Quantity);
+        else
+            this.PushOrder(id, parameters.SymbolId, parameters.AccountId, parameters.Side, parameters.Price, parameters.Quantity, OrderStatus.Opened);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, id);
     }
+
+    public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+    {
+        var order = parameters.Order;
+        this.PushOrder(order.Id, order.Symbol.Id, order.Account.Id, order.Side, order.Price, order.TotalQuantity, OrderStatus.Cancelled);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, order.Id);
+    }
+
+    private void PushOrder(string id, string symbol, string account, Side side, double price, double quantity, OrderStatus status)
+        => this.PushMessage(new MessageOpenOrder(symbol)
+        {
+            OrderId = id, AccountId = account, OrderTypeId = OrderType.Limit, Side = side, Price = price, TotalQuantity = quantity,
+            TimeInForce = TimeInForce.Day, Status = status, LastUpdateTime = DateTime.UtcNow
+        });
 
     public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
     {
@@ -87,9 +107,10 @@ public class LocalCopyTradingPanelTests
 
     /// <summary>A bot as the bot screen makes one: the master account and one follower with a quantity multiplier,
     /// added to the panel's manager (which starts its default algorithm, position copying).</summary>
-    private static LocalCopyTradingBot NewBot(Market market, double multiplier)
+    private static LocalCopyTradingBot NewBot(Market market, double multiplier, CopyTradingAlgorithmType algorithm = CopyTradingAlgorithmType.PositionCopying)
     {
         var bot = new LocalCopyTradingBot { Name = "Bot " + Guid.NewGuid().ToString("N")[..6], ConnectionId = market.Connection.Id, Account = market.Master };
+        bot.Settings = new List<SettingItem> { new SettingItemInteger("algorithmType", (int)algorithm) }; // the bot screen's algorithm selector
         var follower = new LocalCopyTradingDependency(bot)
         {
             ConnectionId = market.Connection.Id, Account = market.Follower, QuantityMode = LocalCopyTradingQuantityMode.Multiplier, QuantityMultiplier = multiplier, IsActive = true
@@ -198,6 +219,57 @@ public class LocalCopyTradingPanelTests
             bot.IsActive = true; // the bot logs its start
             Assert.Contains(bot.LoadLogsHistory(DateTime.UtcNow.AddMinutes(-1), DateTime.UtcNow.AddMinutes(1)), e => e.Event == "Bot has been started");
             panel.Dispose();
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
+
+    [Fact]
+    public void A_cancel_all_of_one_symbol_on_an_account_is_not_taken_for_the_accounts_orders_of_other_symbols()
+    {
+        // the core's symbol-and-account cancel-all derived from the account-wide one: the copier's request history
+        // (and vendors testing the account-wide kind first) took it for a cancel of every order of the account
+        var market = NewMarket();
+        var eur = AddSymbol(market, "EURUSD");
+        var gbp = AddSymbol(market, "GBPUSD");
+        Order PlaceLimit(Symbol symbol)
+        {
+            var result = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = market.Master, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 1.05, Quantity = 0.1 });
+            return Core.Instance.GetOrderById(result.OrderId, market.Connection.Id);
+        }
+        var eurOrder = PlaceLimit(eur);
+        var gbpOrder = PlaceLimit(gbp);
+        var history = new RequestParametersHistory();
+        var cancelEur = new CancelAllOpenOrdersRequests.CancelAllOpenOrdersOnSymbolAndAccountRequest { AccountComplexIdentifier = market.Master.ComplexId, SymbolComplexIdentifier = eur.ComplexId };
+        history.Add(cancelEur);
+
+        Core.Instance.CancelOrder(eurOrder);
+        Core.Instance.CancelOrder(gbpOrder);
+
+        Assert.True(history.TryGetRequestParameters(eurOrder, out var found));
+        Assert.Same(cancelEur, found);
+        Assert.False(history.TryGetRequestParameters(gbpOrder, out _));
+    }
+
+    [Fact]
+    public void A_request_copying_bot_repeats_the_masters_order_request_for_the_follower_scaled()
+    {
+        var market = NewMarket();
+        var symbol = AddSymbol(market, "EURUSD");
+        var bot = NewBot(market, 2, CopyTradingAlgorithmType.RequestCopying);
+        try
+        {
+            bot.IsActive = true;
+            Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = market.Master, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 1.15, Quantity = 0.1 });
+
+            PlaceOrderRequestParameters copy = null;
+            for (int i = 0; i < 100 && copy == null; i++, Thread.Sleep(50))
+                lock (market.Vendor.Placed)
+                    copy = market.Vendor.Placed.FirstOrDefault(p => p.AccountId == "FOLLOWER");
+            Assert.NotNull(copy);
+            Assert.Equal((Side.Sell, OrderType.Limit, 1.15, 0.2), (copy.Side, copy.OrderTypeId, copy.Price, Math.Round(copy.Quantity, 6)));
         }
         finally
         {
