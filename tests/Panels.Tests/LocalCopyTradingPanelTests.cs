@@ -49,12 +49,17 @@ public class CopyTradingTestVendor : Vendor
         return TradingOperationResult.CreateSuccess(parameters.RequestId, order.Id);
     }
 
+    /// <summary>The order's state, and the same state into the order history.</summary>
     private void PushOrder(string id, string symbol, string account, Side side, double price, double quantity, OrderStatus status)
-        => this.PushMessage(new MessageOpenOrder(symbol)
+    {
+        var order = new MessageOpenOrder(symbol)
         {
             OrderId = id, AccountId = account, OrderTypeId = OrderType.Limit, Side = side, Price = price, TotalQuantity = quantity,
             TimeInForce = TimeInForce.Day, Status = status, LastUpdateTime = DateTime.UtcNow
-        });
+        };
+        this.PushMessage(order);
+        this.PushMessage(new MessageOrderHistory(order));
+    }
 
     public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
     {
@@ -253,12 +258,14 @@ public class LocalCopyTradingPanelTests
         Assert.False(history.TryGetRequestParameters(gbpOrder, out _));
     }
 
-    [Fact]
-    public void A_request_copying_bot_repeats_the_masters_order_request_for_the_follower_scaled()
+    [Theory]
+    [InlineData(CopyTradingAlgorithmType.RequestCopying)]
+    [InlineData(CopyTradingAlgorithmType.PortfolioCopying)]
+    public void A_request_or_portfolio_copying_bot_copies_the_masters_limit_order_to_the_follower_scaled(CopyTradingAlgorithmType algorithm)
     {
         var market = NewMarket();
         var symbol = AddSymbol(market, "EURUSD");
-        var bot = NewBot(market, 2, CopyTradingAlgorithmType.RequestCopying);
+        var bot = NewBot(market, 2, algorithm);
         try
         {
             bot.IsActive = true;
