@@ -283,4 +283,33 @@ public class LocalCopyTradingPanelTests
             LocalCopyTradingManager.Instance.Remove(bot);
         }
     }
+
+    [Fact]
+    public void When_the_master_reverses_the_follower_reverses_and_stays_linked()
+    {
+        var market = NewMarket();
+        var symbol = AddSymbol(market, "EURUSD");
+        var bot = NewBot(market, 2);
+        try
+        {
+            bot.IsActive = true;
+            Buy(market, symbol, 0.5);
+            Assert.Equal(Side.Buy, FollowerPosition(market, symbol, 1).Side);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = market.Master, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 1
+            }).Status);
+
+            Position position = null;
+            for (int i = 0; i < 100 && position?.Side != Side.Sell; i++, Thread.Sleep(50))
+                position = FollowerPosition(market, symbol, 1);
+            Assert.Equal((Side.Sell, 1.0), (position.Side, Math.Round(position.Quantity, 6)));
+            Thread.Sleep(300); // the synchronization's last log entries
+            Assert.DoesNotContain(bot.LoadLogsHistory(DateTime.UtcNow.AddMinutes(-1), DateTime.UtcNow.AddMinutes(1)), e => e.Type == LoggingLevel.Error);
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
 }

@@ -108,7 +108,7 @@ internal class CopyTradingSynchronizer
         context.LinkedOrders.Link(parentOrderId, childOrderId);
     }
 
-    public void UnlinkOrders(string parentOrderId, string childOrderId, bool isForced = false)
+    public void UnlinkOrders(string parentOrderId, string childOrderId, bool isForced = true)
     {
         if (string.IsNullOrEmpty(parentOrderId) || string.IsNullOrEmpty(childOrderId))
         {

@@ -73,7 +73,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.Synchronization
 			}
 		}
 
-		public void Unlink(string parentId, string childId, bool isForced = false)
+		public void Unlink(string parentId, string childId, bool isForced = true)
 		{
 			lock (this.locker)
 			{
