@@ -41,4 +41,5 @@ public enum ConnectionState
     CONNECTED = Connected,
     DISCONNECTED = Disconnected,
     RECONNECT_SUCCESS = Reconnected,
+    ConnectedBroken = Broken, // the copy-trading panel's name (lct)
 }

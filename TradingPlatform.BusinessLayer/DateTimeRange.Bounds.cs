@@ -21,6 +21,9 @@ public enum DateTimeRangeType
     // the news panel's names: "Last hour"... (a period back from now), "Today" (the day holding now)
     CURRENT = Backward,
     UTC_DAY = Current,
+    // the copy-trading panel's logs ranges (lct): the calendar period holding now; a period back from now
+    Relative = Current,
+    Absolute = Backward,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

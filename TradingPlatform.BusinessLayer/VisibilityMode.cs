@@ -41,4 +41,7 @@ public enum VisibilityMode
     HideAll = HiddenInGUI,
     // the news panel's name
     Default = Visible,
+    // the copy-trading panel (lct): its saved bots and symbol maps, kept in settings, not shown
+    AlwaysHidden = Hidden,
+    HiddenWithSettingsButton = HiddenInGUI,
 }

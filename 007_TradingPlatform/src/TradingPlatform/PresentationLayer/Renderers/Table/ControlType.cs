@@ -47,5 +47,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Tumbler = CheckBox,
         /// <summary>A flat button (the order placing strategies panel's name).</summary>
         LightButton = Button
+        Checkbox = CheckBox, // the copy-trading panel's name (lct)
     }
 }
