@@ -46,7 +46,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>An on/off switch (the symbols mapping panel's name).</summary>
         Tumbler = CheckBox,
         /// <summary>A flat button (the order placing strategies panel's name).</summary>
-        LightButton = Button
+        LightButton = Button,
         Checkbox = CheckBox, // the copy-trading panel's name (lct)
     }
 }
