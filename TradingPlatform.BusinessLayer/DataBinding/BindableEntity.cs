@@ -8,14 +8,14 @@ public abstract partial class BindableEntity : IBindableEntity
 {
     public event PropertyChangedEventHandler PropertyChanged;
 
-    /// <summary>Stores the value; false (and no event) when it equals the stored one. The action, where given, runs after the change.</summary>
-    protected bool SetValue<T>(ref T field, T value, Action onChanged = null, [CallerMemberName] string propertyName = null)
+    /// <summary>Stores the value; false (and no event) when it equals the stored one (by the comparer where given: 046's
+    /// panels compare item lists by their items' ids).</summary>
+    protected bool SetValue<T>(ref T field, T value, IEqualityComparer<T> comparer = null, [CallerMemberName] string propertyName = null)
     {
-        if (EqualityComparer<T>.Default.Equals(field, value))
+        if ((comparer ?? EqualityComparer<T>.Default).Equals(field, value))
             return false;
 
         field = value;
-        onChanged?.Invoke();
         this.OnPropertyChanged(propertyName);
         return true;
     }

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-public static class StringExtensions
+public static partial class StringExtensions
 {
     /// <summary>Whether the text is a path of a file (a rooted path with a file name), not a bare name or an address.</summary>
     public static bool IsFilePath(this string text)

@@ -5,7 +5,7 @@ using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Operan
 namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
 
 /// <summary>What an alert monitor is made from: its kind, its expression, its actions and what it does after firing.</summary>
-public class AlertMonitorParameters
+public record AlertMonitorParameters
 {
     public AlertMonitorType AlertMonitorType { get; set; }
     public IExpressionContainer ExpressionContainer { get; set; }

@@ -1,6 +1,7 @@
 using System.Drawing;
 using AlertsManagerPanel.ViewModel;
 using AlertsManagerPanel.Views;
+using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 
 namespace AlertsManagerPanel

@@ -10,6 +10,7 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions;
 using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Misc;
 using TradingPlatform.PresentationLayer.Plugins.Utils;
 using TradingPlatform.PresentationLayer.Renderers.Table;

@@ -33,7 +33,7 @@ namespace AlertsManagerPanel.Views
                 if (!SetValue(ref alertMonitors, value == null
                         ? value
                         : new ObservableCollection<IAlertMonitor>(value),
-                    ItemsEqualityComparer, nameof(this.AlertMonitors)))
+                    AlertsManagerPanel.ItemsEqualityComparer, nameof(this.AlertMonitors)))
                     return;
 
                 // The handler moves from the old collection to the new one so that edits to a

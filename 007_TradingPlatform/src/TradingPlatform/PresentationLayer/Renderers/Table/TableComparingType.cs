@@ -51,5 +51,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Numeral = Double,
         // the watchlist's names (h/orders)
         DateAndTime = DateTime,
+        // the alerts manager's columns that are not sorted by value (h/misc)
+        None = String,
     }
 }

@@ -34,7 +34,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Mi
         /// Unlike CreateConverter, unknown kinds fall back to a default parameters factory, so this
         /// never returns from a null factory; args are passed through unchanged.
         /// </summary>
-        public AlertMonitorParameters CreateDefaultAlertMonitorParameters(AlertMonitorType alertMonitorType, object args)
+        public AlertMonitorParameters CreateDefaultAlertMonitorParameters(AlertMonitorType alertMonitorType, object args = null)
         {
             난.AlertMonitorTemplate alertMonitorParametersFactory = alertMonitorType switch
             {

@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionCo
 public class ExpressionContainerViewControllerContext
 {
     private IExpressionModelFactory factory;
-    private IExpressionOperand[] availableOperands;
+    private IList<IExpressionOperand> availableOperands;
 
     private Func<IExpression, ExpressionBuilder> expressionBuilderFactory;
 
@@ -27,7 +27,7 @@ public class ExpressionContainerViewControllerContext
         }
     }
 
-    public IExpressionOperand[] AvailableOperands
+    public IList<IExpressionOperand> AvailableOperands
     {
         get
         {

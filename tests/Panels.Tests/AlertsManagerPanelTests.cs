@@ -1,0 +1,98 @@
+using System.Reflection;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.DataBinding.Extensions;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
+using TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Operands;
+using TradingPlatform.PresentationLayer.Renderers.Table;
+using HostAlertsManager = TradingPlatform.PresentationLayer.CustomActions.AlertsManager;
+
+namespace Panels.Tests;
+
+/// <summary>A market whose symbols carry one price field of their own (the fixed fields are matched by hidden names).</summary>
+public class AlertsManagerTestVendor : Vendor
+{
+    public const string VENDOR_NAME = "Panels alerts manager test vendor";
+
+    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
+
+    public void SendSymbol(string id, double fairPrice) => this.PushMessage(new MessageSymbol(id)
+    {
+        Name = id, TickSize = 0.01, HistoryType = HistoryType.Last,
+        SymbolAdditionalInfo = [new AdditionalInfoItemBasic { Id = "fairPrice", DataType = ComparingType.Double, Value = fairPrice }],
+    });
+}
+
+public class AlertsManagerPanelTests
+{
+    /// <summary>The host's alerts manager (037's) as the application's Alerts.</summary>
+    private static HostAlertsManager Manager()
+    {
+        var children = (Dictionary<string, object>)typeof(Headless).GetField("children", BindingFlags.NonPublic | BindingFlags.Instance)!
+            .GetValue((Headless)(object)Headless.InstallApplication())!;
+        lock (children)
+        {
+            if (!children.TryGetValue("get_Alerts", out var manager) || manager is not HostAlertsManager)
+                children["get_Alerts"] = manager = new HostAlertsManager();
+            return (HostAlertsManager)manager;
+        }
+    }
+
+    [Fact]
+    public void A_monitor_of_the_manager_is_listed_fires_on_a_crossing_and_is_deleted_from_its_row()
+    {
+        _ = TestMarket.Connection;  // the core, initialized once for the run
+        var manager = Manager();
+        var connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "alerts manager", VendorName = AlertsManagerTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        connection.Connect();
+        var vendor = (AlertsManagerTestVendor)connection.Vendor;
+        vendor.SendSymbol("AMP", 100);
+
+        var message = CustomAction.Create(CustomActionType.Message, null).Settings;
+        message.OfType<SettingItemString>().Single().Value = "AMP crossed 101";
+        var alerts = new List<Alert>();
+        void OnAlert(Alert alert) { lock (alerts) alerts.Add(alert); }
+        Core.Instance.OnAlert += OnAlert;
+        try
+        {
+            var monitor = manager.Create(new AlertMonitorParameters
+            {
+                AlertMonitorType = AlertMonitorType.Price,
+                ExpressionContainer = new AlertMonitorExpressionContainer(new AlertMonitorBinaryExpression
+                {
+                    LeftOperand = new SymbolOperand(connection.BusinessObjects.GetSymbol("AMP"), "fairPrice"),
+                    Condition = ExpressionOperandCondition.CrossAbove,
+                    RightOperand = new CustomDoubleOperand(101),
+                }),
+                Actions = [new ActionWrapper(message)],
+            });
+            monitor.Start();
+            // the panel lists the manager's monitors when it opens (a monitor added later reaches the view model's list
+            // only: the core's binding of a plain list does not pass its changes on)
+            var panel = TablePanelHost.Open<AlertsManagerPanel.AlertsManagerPanel>("AlertsManagerPanel");
+            Assert.Contains(panel.Table.RowsArray, r => r.item.DataObject == monitor);
+
+            foreach (var price in new[] { 100.5, 102 })
+                vendor.SendSymbol("AMP", price);
+            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Any(a => a.Text == "AMP crossed 101"); }, 5000));
+            Assert.NotEqual(default, monitor.LastFiredAt);
+            Assert.NotNull(panel.Table.RowsArray.Single().item.GetCellValue(4).Item2);  // "Last fired at"
+
+            // the row's delete button (column 7) removes the monitor from the manager and its row from the table
+            var row = panel.Table.RowsArray.Single(r => r.item.DataObject == monitor);
+            row.cells[7].QuickTableEditingInfo.TryExecuteCommand(new TableCommandParameters(panel.Table, row, row.item.DataObject));
+            Assert.Empty(manager);
+        }
+        finally
+        {
+            Core.Instance.OnAlert -= OnAlert;
+            connection.Disconnect();
+        }
+    }
+}
