@@ -14,4 +14,6 @@ public enum AggressorFlag
     BuyAggressor = Buy,
     SellAggressor = Sell,
     NoFlag = NotSet,
+    // 046's time and sales: a trade without a flag
+    Undefined = NotSet,
 }

@@ -23,4 +23,6 @@ public enum SymbolVolumeType
     // names 035's QUAREVIA vendor uses
     Lot = Volume,
     Currency = 4,
+    // 046's time and sales: a symbol whose trades carry real volume (not ticks)
+    TRUE_VOLUME = Volume,
 }

@@ -14,44 +14,23 @@ using HostAlertsManager = TradingPlatform.PresentationLayer.CustomActions.Alerts
 
 namespace Panels.Tests;
 
-/// <summary>A market whose symbols carry one price field of their own (the fixed fields are matched by hidden names).</summary>
-public class AlertsManagerTestVendor : Vendor
-{
-    public const string VENDOR_NAME = "Panels alerts manager test vendor";
-
-    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
-
-    public void SendSymbol(string id, double fairPrice) => this.PushMessage(new MessageSymbol(id)
-    {
-        Name = id, TickSize = 0.01, HistoryType = HistoryType.Last,
-        SymbolAdditionalInfo = [new AdditionalInfoItemBasic { Id = "fairPrice", DataType = ComparingType.Double, Value = fairPrice }],
-    });
-}
-
 public class AlertsManagerPanelTests
 {
+    private static readonly HostAlertsManager manager = new();
+
     /// <summary>The host's alerts manager (037's) as the application's Alerts.</summary>
     private static HostAlertsManager Manager()
     {
-        var children = (Dictionary<string, object>)typeof(Headless).GetField("children", BindingFlags.NonPublic | BindingFlags.Instance)!
-            .GetValue((Headless)(object)Headless.InstallApplication())!;
-        lock (children)
-        {
-            if (!children.TryGetValue("get_Alerts", out var manager) || manager is not HostAlertsManager)
-                children["get_Alerts"] = manager = new HostAlertsManager();
-            return (HostAlertsManager)manager;
-        }
+        ManagerScreenTests.SetHostService("Alerts", manager);
+        return manager;
     }
 
     [Fact]
     public void A_monitor_of_the_manager_is_listed_fires_on_a_crossing_and_is_deleted_from_its_row()
     {
-        _ = TestMarket.Connection;  // the core, initialized once for the run
         var manager = Manager();
-        var connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
-        { Name = "alerts manager", VendorName = AlertsManagerTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
-        connection.Connect();
-        var vendor = (AlertsManagerTestVendor)connection.Vendor;
+        var connection = MiscTestVendor.Connect("alerts manager");
+        var vendor = (MiscTestVendor)connection.Vendor;
         vendor.SendSymbol("AMP", 100);
 
         var message = CustomAction.Create(CustomActionType.Message, null).Settings;

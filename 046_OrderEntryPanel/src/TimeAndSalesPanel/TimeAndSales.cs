@@ -971,7 +971,7 @@ namespace TimeAndSalesPanel
         {
             switch (tickDirection)
             {
-                case TickDirection.Buy:
+                case TickDirection.DownTick:
                     return TradeItemColoringType.BelowBid;
                 case TickDirection.UpTick:
                     return TradeItemColoringType.AboveAsk;

@@ -4,7 +4,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     /// Represents the set of native window parameters
     /// that are used for native window settings configuration.
     /// </summary>
-    public class NativeWindowParameters
+    public record NativeWindowParameters
     {
         /// <summary>
         /// Gets or sets a parameter, which determines whether a native window has a border and titlebar or other window decorations.
@@ -171,7 +171,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <summary>
         /// Copy native window settings
         /// </summary>
-        public NativeWindowParameters(NativeWindowParameters original) : this()
+        public NativeWindowParameters(NativeWindowParameters original)
         {
             // Only the listed members are copied; IsControlPanel, SingletonRepeatedClick,
             // EnableAntiflickerSystem, AllowDrop, Topmost, ContainerPluginWithResizeChilds and

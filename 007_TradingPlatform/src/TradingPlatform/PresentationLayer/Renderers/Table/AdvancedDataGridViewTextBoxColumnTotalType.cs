@@ -20,6 +20,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Абсолютная сумма.
         /// </summary>
-        AbsoluteSum
+        AbsoluteSum,
+        // 046's time and sales: its trade count under a label
+        Custom = Number, Count = Number,
     }
 }

@@ -18,6 +18,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         AllColumns
         ,
         /// <summary>Every column's border (the symbol details panel's name).</summary>
-        PerAll = AllColumns
+        PerAll = AllColumns,
+        // 046's time and sales: resized by the header where shown, else in the grid
+        ColumnHeaderSelect = Header, ColumnSelect = Grid
     }
 }

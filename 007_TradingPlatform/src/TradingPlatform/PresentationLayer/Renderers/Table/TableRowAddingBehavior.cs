@@ -12,6 +12,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Потоковое.
         /// </summary>
-        Stream
+        Stream,
+        // 046's time and sales: live trades stream in (rows hidden by the filter are dropped), history is loaded as a whole
+        AddInTail = Stream, AddRecordInTheEnd = Stream, AddInHead = Static,
     }
 }
