@@ -26,10 +26,11 @@ public class AlertsManagerPanelTests
     }
 
     [Fact]
-    public void A_monitor_of_the_manager_is_listed_fires_on_a_crossing_and_is_deleted_from_its_row()
+    public void A_monitor_created_in_the_manager_is_listed_fires_on_a_crossing_and_is_deleted_from_its_row()
     {
         var manager = Manager();
         var connection = MiscTestVendor.Connect("alerts manager");
+        var panel = TablePanelHost.Open<AlertsManagerPanel.AlertsManagerPanel>("AlertsManagerPanel");
         var vendor = (MiscTestVendor)connection.Vendor;
         vendor.SendSymbol("AMP", 100);
 
@@ -52,21 +53,19 @@ public class AlertsManagerPanelTests
                 Actions = [new ActionWrapper(message)],
             });
             monitor.Start();
-            // the panel lists the manager's monitors when it opens (a monitor added later reaches the view model's list
-            // only: the core's binding of a plain list does not pass its changes on)
-            var panel = TablePanelHost.Open<AlertsManagerPanel.AlertsManagerPanel>("AlertsManagerPanel");
             Assert.Contains(panel.Table.RowsArray, r => r.item.DataObject == monitor);
 
             foreach (var price in new[] { 100.5, 102 })
                 vendor.SendSymbol("AMP", price);
             Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Any(a => a.Text == "AMP crossed 101"); }, 5000));
             Assert.NotEqual(default, monitor.LastFiredAt);
-            Assert.NotNull(panel.Table.RowsArray.Single().item.GetCellValue(4).Item2);  // "Last fired at"
+            Assert.NotNull(panel.Table.RowsArray.Single(r => r.item.DataObject == monitor).item.GetCellValue(4).Item2);  // "Last fired at"
 
             // the row's delete button (column 7) removes the monitor from the manager and its row from the table
             var row = panel.Table.RowsArray.Single(r => r.item.DataObject == monitor);
             row.cells[7].QuickTableEditingInfo.TryExecuteCommand(new TableCommandParameters(panel.Table, row, row.item.DataObject));
             Assert.Empty(manager);
+            Assert.DoesNotContain(panel.Table.RowsArray, r => r.item.DataObject == monitor);
         }
         finally
         {

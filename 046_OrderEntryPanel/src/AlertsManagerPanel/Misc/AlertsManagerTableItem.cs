@@ -22,6 +22,9 @@ namespace AlertsManagerPanel.Misc
 
 		private readonly IAlertMonitor alertMonitor;
 
+		// the view finds a monitor's row by the monitor's id (to refresh or remove it)
+		public override string ItemId => this.alertMonitor?.UniqueId ?? base.ItemId;
+
 		/// <summary>
 		/// Parameterless constructor leaves alertMonitor null; GetCellValue then yields null values
 		/// and "N/A" text instead of throwing.

@@ -122,7 +122,9 @@ namespace AlertsManagerPanel.Views
 
             // Binding items first fills the table before any commands are bound. All three delete
             // targets share deleteCommand and differ only in the parameter they pass.
-            this.Bind("items").ApplyValue();
+            // the view model's added and removed monitors pass to the view's copy (the core's binding passes a list's
+            // changes on through an items factory)
+            this.Bind("items").WithItemsFactory(item => item).ApplyValue();
 
             foreach (var item in this.addContextMenu.Items)
                 this.Bind(item, "command", "addCommand")

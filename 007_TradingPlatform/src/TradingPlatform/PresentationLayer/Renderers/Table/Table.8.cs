@@ -50,8 +50,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             lock (rows)
             {
                 // Unlike GetItems, group rows are not filtered out here, so the predicate's cast
-                // to T runs on every row, group rows included.
-                return RowsArray?.Where(a => predicate?.Invoke((T)a.item.DataObject) ?? true).ToList();
+                // to T runs on every row, group rows included. T is the rows' item type (the panels
+                // ask for their table item classes), not the item's data object.
+                return RowsArray?.Where(a => predicate?.Invoke((T)(object)a.item) ?? true).ToList();
             }
         }
 
