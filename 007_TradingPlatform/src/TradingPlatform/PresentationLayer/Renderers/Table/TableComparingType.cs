@@ -53,5 +53,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         DateAndTime = DateTime,
         // the symbols mapping panel's name
         Default = String,
+        // the alerts manager's columns that are not sorted by value (h/misc)
+        None = String,
     }
 }
