@@ -379,7 +379,7 @@ public partial class Table
     }
 
     /// <summary>The timer tick: rows fill from their items, alerts tick, sorting is redone when asked.</summary>
-    public void OnTickAsync()
+    public virtual void OnTickAsync()
     {
         if (SuspendDrawing)
             return;

@@ -1,9 +1,9 @@
 namespace OptionAnalyticsPanel.AdditionalScreen
 {
 	using System.Drawing;
-	using OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Screens;
-	using OptionAnalyticsPanel.Business;
-	using OptionAnalyticsPanel.InnerRenderers;
+	using global::OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Screens;
+	using global::OptionAnalyticsPanel.Business;
+	using global::OptionAnalyticsPanel.InnerRenderers;
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.PresentationLayer.Plugins;
 

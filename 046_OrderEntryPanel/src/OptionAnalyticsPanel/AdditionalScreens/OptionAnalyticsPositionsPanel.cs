@@ -1,8 +1,8 @@
 namespace OptionAnalyticsPanel.AdditionalScreens
 {
-    using OptionAnalyticsPanel.Business;
-    using OptionAnalyticsPanel.Extensions;
-    using OptionAnalyticsPanel.InnerRenderers;
+    using global::OptionAnalyticsPanel.Business;
+    using global::OptionAnalyticsPanel.Extensions;
+    using global::OptionAnalyticsPanel.InnerRenderers;
     using System;
     using System.Collections.Generic;
     using System.Drawing;
@@ -15,8 +15,8 @@ namespace OptionAnalyticsPanel.AdditionalScreens
     using TradingPlatform.PresentationLayer.Renderers.Table;
     using TradingPlatform.PresentationLayer.Renderers.Toolbar;
     using TradingPlatform.PresentationLayer.Renderers.Toolbar.BaseItems;
-    using OptionAnalyticsPanel.AdditionalScreens.Strategies;
-    using OptionAnalyticsPanel.Components;
+    using global::OptionAnalyticsPanel.AdditionalScreens.Strategies;
+    using global::OptionAnalyticsPanel.Components;
 
     /// <summary>
     /// Creates panel which allows to place orders

@@ -63,7 +63,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
             Request = request;
         }
 
-        public override (object value, string text) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string textValue = null;
             object rawValue = null;

@@ -69,7 +69,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
         /// Returns the raw value used for sorting and, when requested, the text shown. Cases that
         /// leave formattedValue null get the generic formatting after the switch.
         /// </summary>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string formattedValue = null;
             object value = null;

@@ -4,8 +4,8 @@ namespace OptionAnalyticsPanel.Renderers
     using System.Drawing;
     using System.Linq;
 
-    using OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Screens;
-    using OptionAnalyticsPanel.Business;
+    using global::OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Screens;
+    using global::OptionAnalyticsPanel.Business;
 
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer;

@@ -197,7 +197,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             return list;
         }
 
-        public IList<SettingItem> Settings
+        public virtual IList<SettingItem> Settings
         {
             get
             {

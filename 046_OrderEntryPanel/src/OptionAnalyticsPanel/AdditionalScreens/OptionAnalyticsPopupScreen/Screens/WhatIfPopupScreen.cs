@@ -1,8 +1,8 @@
 namespace OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Screens
 {
 	using System.Collections.Generic;
-	using OptionAnalyticsPanel.Business;
-	using OptionAnalyticsPanel.InnerRenderers;
+	using global::OptionAnalyticsPanel.Business;
+	using global::OptionAnalyticsPanel.InnerRenderers;
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.PresentationLayer.Plugins;
 	using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
