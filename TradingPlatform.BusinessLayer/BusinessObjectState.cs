@@ -12,4 +12,6 @@ public enum BusinessObjectState
     Disconnected,
     // 046's Trading Simulator panel's name (h/sim)
     Active = Real,
+    // a symbol whose trading is off (the option positions panel disables adding its underlier)
+    TradingDisabled = 100,
 }

@@ -5,7 +5,7 @@ namespace TradingPlatform.BusinessLayer;
 public partial interface ISettingsGroup
 {
     ISettingsGroup ParentGroup => null;
-    IEnumerable<ISettingsGroup> ChildGroups => Array.Empty<ISettingsGroup>();
+    IList<ISettingsGroup> ChildGroups => Array.Empty<ISettingsGroup>();
     GroupActionInfo FirstActionInfo => null;
     GroupActionInfo SecondActionInfo => null;
 }

@@ -5,4 +5,7 @@ public enum OptionType
 {
     Call,
     Put,
+    // the short names the option analytics panels use
+    C = Call,
+    P = Put,
 }

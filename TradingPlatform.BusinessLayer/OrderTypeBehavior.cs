@@ -12,4 +12,11 @@ public enum OrderTypeBehavior
     /// <summary>The plain order of one-click panels (no price given): a market order.</summary>
     Regular = Market,
     TrailingOrder = TrailingStop, // the positions panel's name (h/orders)
+    // the option analytics panels' kinds (no vendor here sends them; their price is not shown)
+    Undefined,
+    Guided,
+    Iceberg,
+    Algo,
+    OTO,
+    Stop_Limit = StopLimit,
 }

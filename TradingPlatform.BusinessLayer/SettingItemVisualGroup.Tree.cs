@@ -7,7 +7,7 @@ public partial class SettingItemVisualGroup : ISettingsGroupCollapseBehaviour
 
     public ISettingsGroup ParentGroup => this.Parent;
 
-    public IEnumerable<ISettingsGroup> ChildGroups
+    public IList<ISettingsGroup> ChildGroups
     {
         get
         {

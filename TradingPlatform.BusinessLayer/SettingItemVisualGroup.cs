@@ -36,6 +36,8 @@ public enum SettingsGroupCollapseBehaviour
     // 046's settings screen: a tab the icon click does not open/close; a tab shown closed in the two-column view
     NotAutoCollapse,
     TwoColumnCollapsed,
+    // the option strategies screen: a group the icon click does not open/close
+    MultipleMode = NotAutoCollapse,
 }
 
 /// <summary>How a tab's action applies the user's edits: to the tab only, or copied to its items too.</summary>

@@ -21,6 +21,8 @@ public enum NonFixedListDownload
 {
     Default,
     NonFixedList,
+    // the option analytics' spot lookup: only a listed symbol
+    DontDownload,
 }
 
 public sealed partial class Core

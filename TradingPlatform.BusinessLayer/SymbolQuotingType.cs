@@ -38,4 +38,5 @@ public enum SymbolQuotingType
     TickSize = TickCost,
     // names 035's QUAREVIA vendor uses
     PerTick = TickCost,
+    Currency = Money, // the option desk's name: priced in money through the underlier's tick cost
 }

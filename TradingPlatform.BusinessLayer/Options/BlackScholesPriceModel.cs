@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Options;
 
 /// <summary>Black-Scholes-Merton for European options (continuous dividend yield), time in years of 365 days.</summary>
-public class BlackScholesPriceModel : PriceModel
+public partial class BlackScholesPriceModel : PriceModel
 {
     public override bool IsCalculationAllowed(Symbol symbol, OptionPriceType priceType)
         => symbol != null && symbol.SymbolType == SymbolType.Option && Underlying(symbol) > 0 && symbol.StrikePrice > 0

@@ -7,4 +7,6 @@ public enum OptionPriceType
     Ask,
     Last,
     MiddlePrice,
+    // the name the option watchlist uses
+    Mid = MiddlePrice,
 }

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer.Options;
 /// An option pricing model: implied volatility from an option's price and the Greeks at a volatility, for an option
 /// symbol with its underlier, strike and expiration. Rates are annual fractions (0.05 = 5 %).
 /// </summary>
-public abstract class PriceModel
+public abstract partial class PriceModel
 {
     /// <summary>The default model (Black-Scholes-Merton).</summary>
     public static PriceModel CreateModel() => new BlackScholesPriceModel();

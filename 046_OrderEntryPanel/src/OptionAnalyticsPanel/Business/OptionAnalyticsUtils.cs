@@ -23,12 +23,12 @@ namespace OptionAnalyticsPanel.Business
         {
             return new List<ComboItem>
             {
-                new ComboItem(loc.key("P&L"), OptionChartType.PNL),
-                new ComboItem(loc.key("DELTA"), OptionChartType.DELTA),
-                new ComboItem(loc.key("GAMMA"), OptionChartType.GAMMA),
-                new ComboItem(loc.key("THETA"), OptionChartType.THETA),
-                new ComboItem(loc.key("VEGA"), OptionChartType.VEGA),
-                new ComboItem(loc.key("RHO"), OptionChartType.RHO)
+                new ComboItem(loc.key("P&L"), OptionAnalyticsChartType.PL),
+                new ComboItem(loc.key("DELTA"), OptionAnalyticsChartType.Delta),
+                new ComboItem(loc.key("GAMMA"), OptionAnalyticsChartType.Gamma),
+                new ComboItem(loc.key("THETA"), OptionAnalyticsChartType.Theta),
+                new ComboItem(loc.key("VEGA"), OptionAnalyticsChartType.Vega),
+                new ComboItem(loc.key("RHO"), OptionAnalyticsChartType.Rho)
             };
         }
 

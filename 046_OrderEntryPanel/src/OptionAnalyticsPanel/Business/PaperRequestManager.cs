@@ -129,34 +129,34 @@ namespace OptionAnalyticsPanel.Business
                         var request = new PaperModifyRequest();
                         if (items.GetItemByName("Symbol") is SettingItemSymbol symbol)
                         {
-                            request.Symbol = symbol;
+                            request.Symbol = (Symbol)symbol.Value;
                             if (items.GetItemByName("Quantity") is SettingItemDouble quantity)
                             {
-                                request.Quantity = quantity;
+                                request.Quantity = (double)quantity.Value;
                                 if (items.GetItemByName("Side") is SettingItemInteger sideItem)
                                     request.Side = (Side)sideItem.Value;
 
                                 if (items.GetItemByName("IsSelected") is SettingItemBoolean isSelected)
                                 {
-                                    request.IsSelected = isSelected;
+                                    request.IsSelected = (bool)isSelected.Value;
 
                                     if (items.GetItemByName("OrderTypeId") is SettingItemString orderTypeId)
                                     {
-                                        request.OrderTypeId = orderTypeId;
+                                        request.OrderTypeId = (string)orderTypeId.Value;
                                         if (items.GetItemByName("OpenPrice") is SettingItemDouble openPrice)
                                         {
-                                            request.Price = openPrice;
+                                            request.Price = (double)openPrice.Value;
                                             if (items.GetItemByName("TradingQuantity") is SettingItemDouble tradingQuantity)
-                                                request.TradingQuantity = tradingQuantity;
+                                                request.TradingQuantity = (double)tradingQuantity.Value;
 
                                             if (items.GetItemByName("StrategyName") is SettingItemString strategyName)
-                                                request.StrategyName = strategyName;
+                                                request.StrategyName = (string)strategyName.Value;
 
                                             if (items.GetItemByName("StrategyId") is SettingItemString strategyId)
-                                                request.StrategyId = strategyId;
+                                                request.StrategyId = (string)strategyId.Value;
 
                                             if (items.GetItemByName("StrategyTradingId") is SettingItemString strategyTradingId)
-                                                request.StrategyTradingId = strategyTradingId.Value;
+                                                request.StrategyTradingId = (string)strategyTradingId.Value;
 
                                             Add(request);
                                         }

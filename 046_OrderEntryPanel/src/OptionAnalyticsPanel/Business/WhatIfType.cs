@@ -5,5 +5,8 @@ namespace OptionAnalyticsPanel.Business;
 public enum WhatIfType
 {
     VolatilityChange,
-    TimeChange
+    TimeChange,
+    // the names the what-if line list uses
+    Volatility = VolatilityChange,
+    Time = TimeChange
 }

@@ -1,6 +1,7 @@
 using OptionAnalyticsPanel.Business;
 using System;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Options;
 
 namespace OptionAnalyticsPanel.InnerRenderers

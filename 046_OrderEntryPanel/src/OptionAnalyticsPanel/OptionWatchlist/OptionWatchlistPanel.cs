@@ -501,7 +501,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
                 if (item != null) processor.Settings = item.Value as List<SettingItem>;
 
                 if (value.GetItemByPath("General", "InterestRate") is SettingItemDouble interestRate)
-                    Processor.InterestRatePercent = interestRate.Value;
+                    Processor.InterestRatePercent = (double)interestRate.Value;
 
                 if (value.GetItemByPath("General", "IVCalculationPrice") is SettingItemSelectorLocalized priceType)
                     Processor.IVCalculationPrice = (OptionPriceType)(int)((SelectItem)priceType.Value).Value;
@@ -510,7 +510,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
                     Processor.PricingModel = PriceModel.CreateModel((PriceModels)(int)((SelectItem)pricingModel.Value).Value);
 
                 if (value.GetItemByPath("General", "PlacingOrdersDelay") is SettingItemInteger pod)
-                    PlacingOrdersDelay = pod.Value;
+                    PlacingOrdersDelay = (int)pod.Value;
 
                 var hash = new SettingsHolder(value);
                 if (hash.TryGetValue("ShowWatchlistToolbar", out var toolbarItem))

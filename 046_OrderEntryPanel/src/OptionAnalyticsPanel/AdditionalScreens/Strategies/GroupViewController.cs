@@ -146,7 +146,7 @@ namespace OptionAnalyticsPanel.AdditionalScreens.Strategies
         /// <param name="parentId">Parent id</param>
         /// <param name="settingsGroup">Settings group</param> 
         /// <param name="parentGroupController">Parent group controller</param>
-        public GroupViewController(IHtmlBindable bindedObject, string parentId, ISettingsGroup settingsGroup, GroupViewController parentGroupController)
+        public GroupViewController(IHtmlBindable bindedObject, string parentId, ISettingsGroup settingsGroup, GroupViewController parentGroupController = null)
             : base(bindedObject, TEMPLATE_GROUP, parentId)
         {
             this.SettingsGroup = settingsGroup;

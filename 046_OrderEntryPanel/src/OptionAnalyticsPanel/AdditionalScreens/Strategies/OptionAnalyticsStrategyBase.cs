@@ -3,7 +3,7 @@ namespace OptionAnalyticsPanel.AdditionalScreens.Strategies
     /// <summary>
     /// Implements base option strategy
     /// </summary>
-    internal abstract class OptionAnalyticsStrategyBase
+    internal abstract partial class OptionAnalyticsStrategyBase
     {
         #region Constants
 

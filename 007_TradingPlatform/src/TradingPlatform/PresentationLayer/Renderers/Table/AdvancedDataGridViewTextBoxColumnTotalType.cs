@@ -20,6 +20,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Абсолютная сумма.
         /// </summary>
-        AbsoluteSum
+        AbsoluteSum,
+        Weighted = Sum, // the option watchlist: its rows already hold position-weighted values
     }
 }

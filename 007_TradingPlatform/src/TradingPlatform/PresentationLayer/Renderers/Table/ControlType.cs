@@ -42,6 +42,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>An editable text (the account overview panel's custom name).</summary>
         TextBox,
         /// <summary>A cell edited in place by its setting (the watchlist's comment cell, h/orders); a value of its own.</summary>
-        InPlace = 100
+        InPlace = 100,
+        NumericTextBox = NumericSpinner, // the option desk's position cells
     }
 }

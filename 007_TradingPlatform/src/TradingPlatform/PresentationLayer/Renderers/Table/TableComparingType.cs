@@ -51,5 +51,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Numeral = Double,
         // the watchlist's names (h/orders)
         DateAndTime = DateTime,
+        // the option analytics tables' names
+        Double2Decimals = Double,
+        StringWithCultureIgnore = String,
+        DateTimeWithMinute = DateTime,
     }
 }

@@ -31,6 +31,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Danger,
         // the panels' names (confirm red, ignore orange)
         Red = Danger,
-        Orange = Warning
+        Orange = Warning,
+        Green = Buy, // the option watchlist's add button
     }
 }

@@ -60,6 +60,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Кнопка прокрутки справа.
         /// </summary>
-        RightScrollButton
+        RightScrollButton,
+        Row = Cell, // the option desk's name for a hit on a row's cell
     }
 }

@@ -1,0 +1,10 @@
+namespace TradingPlatform.BusinessLayer.Options;
+
+/// <summary>The pricing models a panel can pick (PriceModel.CreateModel).</summary>
+public enum PriceModels
+{
+    /// <summary>Black-Scholes-Merton, computed here.</summary>
+    BlackScholes,
+    /// <summary>Volatility and Greeks as the connection supplies them.</summary>
+    ConnectionBased,
+}
