@@ -31,8 +31,6 @@ public enum ConnectionDependencyBehavior
     // 046's Market Replay / Trading Simulator panels: the listed connections (h/sim)
     OnlyOnePluginInstance = NonNull,
     ActiveConnectionsOnlyForStart = NonNull,
-    // the option watchlist: its paper requests' connections, whose state it does not depend on
-    ExcludeConnections = 100,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -5,7 +5,4 @@ public enum OptionType
 {
     Call,
     Put,
-    // the short names the option analytics panels use
-    C = Call,
-    P = Put,
 }

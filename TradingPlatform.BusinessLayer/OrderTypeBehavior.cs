@@ -18,5 +18,4 @@ public enum OrderTypeBehavior
     Iceberg,
     Algo,
     OTO,
-    Stop_Limit = StopLimit,
 }

@@ -7,5 +7,4 @@ public enum SyntheticPriceModifierType
     None,
     Addition,
     Multiplication,
-    Multiply = Multiplication, // the option watchlist's name
 }

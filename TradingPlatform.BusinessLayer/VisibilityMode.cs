@@ -39,8 +39,6 @@ public enum VisibilityMode
     All = ALL,
     // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
     HideAll = HiddenInGUI,
-    // the option analytics panels' names: kept in settings, not shown (there is no read-only mode)
+    // the option desk's name: kept in settings, not shown
     HideVisualizing = HiddenInGUI,
-    NotVisibleForUser = HiddenInGUI,
-    ReadOnly = HiddenInGUI,
 }

@@ -7,6 +7,4 @@ public enum OptionPriceType
     Ask,
     Last,
     MiddlePrice,
-    // the name the option watchlist uses
-    Mid = MiddlePrice,
 }

@@ -29,6 +29,15 @@ public class OptionsTestVendor : Vendor
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
         => new List<OrderType> { new MarketOrderType(TimeInForce.Day), new LimitOrderType(TimeInForce.GTC) };
 
+    public readonly List<PlaceOrderRequestParameters> Placed = new();
+
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+    {
+        lock (this.Placed)
+            this.Placed.Add(parameters);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, "O" + this.Placed.Count);
+    }
+
     public override IList<MessageOptionSerie> GetOptionSeries(GetOptionSeriesRequestParameters requestParameters)
         => new List<MessageOptionSerie> { new(SERIE) { Name = "Monthly", UnderlierId = UNDERLIER, ExpirationDate = Expiration } };
 
@@ -149,6 +158,13 @@ public class OptionAnalyticsPanelTests
         double iv = model.IV(call.ExpirationDate, call.StrikePrice, OptionType.Call, call.Ask, 100, OptionPriceType.MiddlePrice, 0.05);
         Assert.Equal(iv, row.IV, 6);
         Assert.Equal(3 * model.Delta(call, iv, 0.05, 0), row.Delta, 6);
+
+        // "Place paper": the leg goes to the broker as an order and leaves the table
+        processor.PlaceAllPapers();
+        var order = Assert.Single(((OptionsTestVendor)OptionsMarket.Connection.Vendor).Placed);
+        Assert.Equal((call.Id, Side.Buy, 3d, limit.Id, call.Ask), (order.SymbolId, order.Side, order.Quantity, order.OrderTypeId, order.Price));
+        Assert.Empty(processor.PaperManager.Requests);
+        Assert.Empty(table.RowsArray.Select(r => r.item).OfType<PaperPositionTableItem>());
     }
 
     [Fact]

@@ -210,7 +210,7 @@ namespace OptionAnalyticsPanel
                     Text = this.columns[columnIndex].HeaderText,
                     Action = (item) =>
                     {
-                        CopyRTDFormula(OptionType.C, columnIndex);
+                        CopyRTDFormula(OptionType.Call, columnIndex);
                     },
                     Tag = columnIndex
                 });
@@ -221,7 +221,7 @@ namespace OptionAnalyticsPanel
                 Text = loc._("All above"),
                 Action = (item) =>
                 {
-                    CopyRTDFormula(OptionType.C);
+                    CopyRTDFormula(OptionType.Call);
                 },
             });
             copyRTDFormulaContextMenuCall.Items.Add(new NativeMenuItem
@@ -229,7 +229,7 @@ namespace OptionAnalyticsPanel
                 Text = loc._("All above + Headers"),
                 Action = (item) =>
                 {
-                    CopyRTDFormula(OptionType.C, -1, true);
+                    CopyRTDFormula(OptionType.Call, -1, true);
                 },
             });
             copyRTDFormulaContextMenu.Items.Add(copyRTDFormulaContextMenuCall);
@@ -243,7 +243,7 @@ namespace OptionAnalyticsPanel
                     Text = this.columns[columnIndex].HeaderText,
                     Action = (item) =>
                     {
-                        CopyRTDFormula(OptionType.P, columnIndex);
+                        CopyRTDFormula(OptionType.Put, columnIndex);
                     },
                     Tag = columnIndex
                 });
@@ -254,7 +254,7 @@ namespace OptionAnalyticsPanel
                 Text = loc._("All above"),
                 Action = (item) =>
                 {
-                    CopyRTDFormula(OptionType.P);
+                    CopyRTDFormula(OptionType.Put);
                 },
             });
             copyRTDFormulaContextMenuPut.Items.Add(new NativeMenuItem
@@ -262,7 +262,7 @@ namespace OptionAnalyticsPanel
                 Text = loc._("All above + Headers"),
                 Action = (item) =>
                 {
-                    CopyRTDFormula(OptionType.P, -1, true);
+                    CopyRTDFormula(OptionType.Put, -1, true);
                 },
             });
             copyRTDFormulaContextMenu.Items.Add(copyRTDFormulaContextMenuPut);
@@ -603,7 +603,7 @@ namespace OptionAnalyticsPanel
                         .AddRange(columns.FindAll(c => !c.Hidden &&
                             (CallColumnsAllowedForRTD.Contains(c.Index) || PutColumnsAllowedForRTD.Contains(c.Index))).OrderBy(c => c.DisplayIndex).ThenBy(c => c.Index).Select(c => c.Index).ToList());
                 }
-                else if (optionType == OptionType.C)
+                else if (optionType == OptionType.Call)
                 {
                     columnIndexes
                         .AddRange(columns.FindAll(c => !c.Hidden && CallColumnsAllowedForRTD.Contains(c.Index)).OrderBy(c => c.DisplayIndex).ThenBy(c => c.Index).Select(c => c.Index).ToList());
@@ -644,7 +644,7 @@ namespace OptionAnalyticsPanel
                             // symbol.
                             var symbol = optionType == null
                                     ? (index < STRIKE_PRICE_COLUMN ? item.CallSymbol : item.PutSymbol)
-                                    : (optionType == OptionType.C ? item.CallSymbol : item.PutSymbol);
+                                    : (optionType == OptionType.Call ? item.CallSymbol : item.PutSymbol);
                             string value;
                             // The strike is copied as its formatted cell text, not as a formula,
                             // because it is the same for call and put.

@@ -416,11 +416,11 @@ namespace OptionAnalyticsPanel.Business
                     }
                     else if (leg.OptionType == OptionSymbolType.Call)
                     {
-                        activeSymbol = optionSymbols[singleCentralIndex].FirstOrDefault(s => s.OptionType == TradingPlatform.BusinessLayer.OptionType.C);
+                        activeSymbol = optionSymbols[singleCentralIndex].FirstOrDefault(s => s.OptionType == TradingPlatform.BusinessLayer.OptionType.Call);
                     }
                     else if (leg.OptionType == OptionSymbolType.Put)
                     {
-                        activeSymbol = optionSymbols[groupCentralIndex].FirstOrDefault(s => s.OptionType == TradingPlatform.BusinessLayer.OptionType.P);
+                        activeSymbol = optionSymbols[groupCentralIndex].FirstOrDefault(s => s.OptionType == TradingPlatform.BusinessLayer.OptionType.Put);
                     }
 
 

@@ -38,7 +38,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
                     case OrderTypeBehavior.Stop:
                         return Request.TriggerPrice;
                     case OrderTypeBehavior.Limit:
-                    case OrderTypeBehavior.Stop_Limit:
+                    case OrderTypeBehavior.StopLimit:
                         return Request.Price;
                     case OrderTypeBehavior.OTO:
                     default:

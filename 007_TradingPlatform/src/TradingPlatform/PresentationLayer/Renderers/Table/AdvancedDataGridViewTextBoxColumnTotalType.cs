@@ -20,7 +20,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>
         /// Абсолютная сумма.
         /// </summary>
-        AbsoluteSum,
-        Weighted = Sum, // the option watchlist: its rows already hold position-weighted values
+        AbsoluteSum
     }
 }

@@ -31,7 +31,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Danger,
         // the panels' names (confirm red, ignore orange)
         Red = Danger,
-        Orange = Warning,
-        Green = Buy, // the option watchlist's add button
+        Orange = Warning
     }
 }
