@@ -100,7 +100,7 @@ public class OptionAnalyticsPanelTests
     private static INativeWindow Window()
     {
         // the grid's fonts and the host, as a panel opened in a table window has them
-        TablePanelHost.Open<OptionAnalyticsPositionsPanel>("OptionAnalyticsPositionsPanel");
+        TablePanelHost.Open<OptionAnalyticsPositionsPanel>("OptionAnalyticsPositionsPanel").Dispose();
         lock (Headless.Settings)
             Headless.Settings["EnableRTD"] = false;
         return DispatchProxy.Create<INativeWindow, TablePanelHost>();
@@ -141,7 +141,7 @@ public class OptionAnalyticsPanelTests
     public void Test_positions_panel_shows_a_paper_leg_with_its_position_weighted_greeks_and_places_it_through_the_core()
     {
         var processor = OptionsMarket.Processor();
-        var panel = TablePanelHost.Open<OptionAnalyticsPositionsPanel>("OptionAnalyticsPositionsPanel");
+        using var panel = TablePanelHost.Open<OptionAnalyticsPositionsPanel>("OptionAnalyticsPositionsPanel");
         panel.CurrentSymbol = OptionsMarket.Underlier;
         panel.CurrentAccount = OptionsMarket.Account;
         panel.Processor = processor;
