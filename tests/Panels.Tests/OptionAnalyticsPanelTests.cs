@@ -1,6 +1,7 @@
 using System.Reflection;
 using OptionAnalyticsPanel;
 using OptionAnalyticsPanel.AdditionalScreens;
+using OptionAnalyticsPanel.AdditionalScreens.Strategies;
 using OptionAnalyticsPanel.AdditionalScreens.Strategies.DefinedStrategies;
 using OptionAnalyticsPanel.Business;
 using OptionAnalyticsPanel.InnerRenderers;
@@ -194,5 +195,25 @@ public class OptionAnalyticsPanelTests
         Assert.All(legs, l => Assert.Equal(OptionType.Call, l.Symbol.OptionType));
         Assert.Equal((100d, Side.Sell, -1d), (legs[0].Symbol.StrikePrice, legs[0].Side, legs[0].Quantity));
         Assert.Equal((105d, Side.Buy, 1d), (legs[1].Symbol.StrikePrice, legs[1].Side, legs[1].Quantity));
+    }
+
+    [Fact]
+    public void Strategies_screen_lists_the_defined_strategies_and_hands_the_selected_one_to_the_panel()
+    {
+        var picked = new TaskCompletionSource<(string Name, OptionAnalyticsStrategyBase Strategy)>();
+        Action<string, OptionAnalyticsStrategyBase, IEnumerable<DateTime>> callback = (name, strategy, _) => picked.TrySetResult((name, strategy));
+        var screen = PanelTests.Open<OptionAnalyticsStrategyScreen>(nameof(OptionAnalyticsStrategyScreen), new PluginParameters()
+            .Add("CALLBACK", callback).Add("PARAMETER", new[] { OptionsTestVendor.Expiration }).Add("SYMBOL", OptionsMarket.Underlier));
+
+        var listed = (Dictionary<ISettingsGroup, OptionAnalyticsStrategyBase>)typeof(OptionAnalyticsStrategyScreen)
+            .GetField("strategiesByGroupCache", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(screen)!;
+        var defined = new OptionAnalyticsStrategyManager().DefinedStrategies.SelectMany(g => g.Value).Select(d => d.Name);
+        Assert.Equal(defined.OrderBy(n => n), listed.Values.Select(v => v.Name).OrderBy(n => n));
+        Assert.Contains("Short call spread", listed.Keys.Select(k => k.Text));
+
+        Headless.Raise(screen.Window.Browser, "add_strategytext");
+        Assert.True(picked.Task.Wait(5000));
+        Assert.Equal(listed.First().Value.Name, picked.Task.Result.Strategy.Name);
+        Assert.Equal(picked.Task.Result.Strategy.Name, picked.Task.Result.Name); // the name field starts as the strategy's name
     }
 }
