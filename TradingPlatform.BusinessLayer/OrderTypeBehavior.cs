@@ -14,4 +14,10 @@ public enum OrderTypeBehavior
     TrailingOrder = TrailingStop, // the positions panel's name (h/orders)
     /// <summary>An order held until a price triggers it (the copy-trading panel, lct); a kind of its own.</summary>
     TriggerByPrice = 10,
+    // the option analytics panels' kinds (no vendor here sends them; their price is not shown)
+    Undefined,
+    Guided,
+    Iceberg,
+    Algo,
+    OTO,
 }

@@ -22,6 +22,8 @@ public enum NonFixedListDownload
     Default,
     NonFixedList,
     DoNotDownload = Default, // the copy-trading panel's name (lct)
+    // the option analytics' spot lookup: only a listed symbol
+    DontDownload,
 }
 
 public sealed partial class Core

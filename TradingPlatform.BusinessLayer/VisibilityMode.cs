@@ -44,4 +44,6 @@ public enum VisibilityMode
     // the copy-trading panel (lct): its saved bots and symbol maps, kept in settings, not shown
     AlwaysHidden = Hidden,
     HiddenWithSettingsButton = HiddenInGUI,
+    // the option desk's name: kept in settings, not shown
+    HideVisualizing = HiddenInGUI,
 }

@@ -1,6 +1,7 @@
 using OptionAnalyticsPanel.Business;
 using System;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Options;
 
 namespace OptionAnalyticsPanel.InnerRenderers
@@ -37,7 +38,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
                     case OrderTypeBehavior.Stop:
                         return Request.TriggerPrice;
                     case OrderTypeBehavior.Limit:
-                    case OrderTypeBehavior.Stop_Limit:
+                    case OrderTypeBehavior.StopLimit:
                         return Request.Price;
                     case OrderTypeBehavior.OTO:
                     default:
@@ -63,7 +64,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
             Request = request;
         }
 
-        public override (object value, string text) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string textValue = null;
             object rawValue = null;

@@ -1,6 +1,7 @@
 using OptionAnalyticsPanel.Business;
 using System;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Options;
 
 namespace OptionAnalyticsPanel.InnerRenderers
@@ -65,7 +66,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
             OnUpdate();
         }
 
-        public override (object value, string text) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string textValue = null;
             object rawValue = null;

@@ -48,5 +48,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// <summary>A flat button (the order placing strategies panel's name).</summary>
         LightButton = Button,
         Checkbox = CheckBox, // the copy-trading panel's name (lct)
+        NumericTextBox = NumericSpinner, // the option desk's position cells
     }
 }

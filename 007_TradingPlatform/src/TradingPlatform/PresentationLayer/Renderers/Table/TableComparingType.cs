@@ -55,5 +55,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Default = String,
         // the alerts manager's columns that are not sorted by value (h/misc)
         None = String,
+        // the option analytics tables' names
+        Double2Decimals = Double,
+        StringWithCultureIgnore = String,
+        DateTimeWithMinute = DateTime,
     }
 }
