@@ -13,4 +13,11 @@ public enum SettingItemValueChangingBehavior
     // the chart files' names (h/charta)
     WithRecalculate = Immediately,
     ImmediatelyAfterEndEditOnly = OnLostFocus,
+    // the volume-analysis files' names (h/chartA)
+    Simple = 100,
+    Restart,
+    AllSettings,
+    NewVersion,
+    OnNextEvent,
+    Manual,
 }

@@ -5,6 +5,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using Localization;
 using ImbalanceDrawing;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 
 namespace ImbalanceInfo
 {

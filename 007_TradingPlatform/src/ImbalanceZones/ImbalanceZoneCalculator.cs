@@ -8,7 +8,7 @@ namespace ImbalanceZones
 {
     internal class ImbalanceZoneCalculator
     {
-        private readonly ZoneSettings.ImbalanceZonesSettings settings;
+        private readonly StackedImbalance.StackedImbalanceSettings settings;
         /// <summary>
         /// Keyed by TicksLeft; entries are only removed by Clear().
         /// </summary>
@@ -91,7 +91,7 @@ namespace ImbalanceZones
         /// Guards BarCaches and the zone caches between Update and PublishZones.
         /// </summary>
         private readonly object syncRoot = new object();
-        public ImbalanceZoneCalculator(ZoneSettings.ImbalanceZonesSettings settings)
+        public ImbalanceZoneCalculator(StackedImbalance.StackedImbalanceSettings settings)
         {
             this.settings = settings;
 

@@ -7,7 +7,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
 	/// <summary>
 	/// Helper methods and fields related to files
 	/// </summary>
-	public static class FilesHelper
+	public static partial class FilesHelper
 	{
 		// default subfolders, files
 		private const string DEFAULTS_FOLDER = "Defaults";

@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 /// Drawing inputs for volume-profile histograms; the constructor fills the required parts and
 /// resets optional ones to neutral defaults.
 /// </summary>
-public class VolumeProfileRendererData
+public partial class VolumeProfileRendererData
 {
     public VolumeProfileParameters[] Parameters { get; private set; }
     public Symbol Symbol { get; private set; }
