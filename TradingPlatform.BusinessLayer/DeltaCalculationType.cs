@@ -25,4 +25,7 @@ public enum DeltaCalculationType
     /// <summary>Delta by the quote's tick direction: up-ticks buy, down-ticks sell (031's power trades).</summary>
     Quote = TickDirection,
     BlackScholes = 500,
+    // the volume-analysis files' names (h/chartA): delta by the trades' bid/ask (aggressor) side, or intraday by the tick direction
+    BidAsk = AggressorFlag,
+    IntraDay = TickDirection,
 }

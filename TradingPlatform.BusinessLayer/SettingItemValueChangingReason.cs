@@ -20,5 +20,6 @@ public enum SettingItemValueChangingReason
     Manually = UserInput, // the watchlist's name (h/orders)
     // the chart files' name (h/charta)
     Programmatically = Populating,
-    WithRecalculate = 200, // the VWAP settings: a change that asks for the values to be calculated again (h/chartA)
+    WithRecalculate = 200,
+    Manual = UserInput, // the stacked-imbalance settings: changed by hand (h/chartA) // the VWAP settings: a change that asks for the values to be calculated again (h/chartA)
 }

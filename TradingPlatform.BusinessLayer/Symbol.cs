@@ -95,6 +95,7 @@ public partial class Symbol
         this.HistoryMetadata = message.HistoryMetadata;
         this.UpdateExchange(message);
         this.DeltaCalculationType = message.DeltaCalculationType;
+        this.VolumeType = message.VolumeType;
         this.AllowCalculateRealtimeTrades = message.AllowCalculateRealtimeTrades;
         this.AllowCalculateRealtimeTicks = message.AllowCalculateRealtimeTicks;
         if (message.SymbolAdditionalInfo != null)

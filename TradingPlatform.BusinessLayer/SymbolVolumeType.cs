@@ -23,4 +23,5 @@ public enum SymbolVolumeType
     // names 035's QUAREVIA vendor uses
     Lot = Volume,
     Currency = 4,
+    Unknown = 5, // the volume profile's fields for no particular symbol (h/chartA)
 }

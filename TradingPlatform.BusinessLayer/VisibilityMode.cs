@@ -39,4 +39,7 @@ public enum VisibilityMode
     All = ALL,
     // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
     HideAll = HiddenInGUI,
+    // the volume-analysis files' names (h/chartA): kept in settings, not shown; a group shown without a visual group of its own
+    Collapsed = HiddenInGUI,
+    OnlyShow = VisibleInOnlyEditMode + 10,
 }

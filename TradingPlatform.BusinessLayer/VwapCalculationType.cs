@@ -3,4 +3,7 @@ namespace TradingPlatform.BusinessLayer;
 public enum VwapCalculationType
 {
     Cumulative,
+    // the VWAP settings' names (h/chartA)
+    Regular,
+    Rolling,
 }

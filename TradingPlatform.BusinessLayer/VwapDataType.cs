@@ -5,4 +5,7 @@ public enum VwapDataType
     Trades,
     VolumeBased,
     TimeBased,
+    // the VWAP settings' names (h/chartA)
+    Tick,
+    FromChartWindow,
 }

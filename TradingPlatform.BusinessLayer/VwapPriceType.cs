@@ -9,4 +9,5 @@ public enum VwapPriceType
     Median,
     Typical,
     Weighted,
+    HLCC, // the VWAP settings' name (h/chartA)
 }

@@ -4,4 +4,5 @@ public enum VwapStdCalculationType
 {
     StandardDeviation,
     VWAPVariance,
+    Volume, // the VWAP settings' name (h/chartA)
 }

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer
+{
+    // The chart files' name for telling the editors that a setting changed beyond its value (h/chartA).
+    public abstract partial class SettingItem
+    {
+        public void Update() => this.OnUpdated();
+    }
+}
