@@ -984,7 +984,7 @@ public abstract class ChartSideProfileRenderer : VolumeAnalysisBaseRenderer
                 {
                     // The template is looked up by the selected Id converted to string. The
                     // default entry carries a null value.
-                    this.CustomSessionTemplate = Core.Instance.CustomSessions[selectItem.Value?.ToString()];
+                    this.CustomSessionTemplate = Core.Instance.CustomSessions[selectItem.Value?.ToString()] as CustomSessionsContainer;
                 }
             }
 

@@ -575,7 +575,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         if(curCacheRange[pointID].Hole || curCacheRange[pointID].Close == curCacheRange[pointID].Open)
                             continue;
 
-                        var fmt = chart.cashItemSeriesSettings.relativeDataConverter;
+                        ChartSeriesDataConverter fmt = chart.cashItemSeriesSettings.relativeDataConverter;
                         if (chart.cashItemSeriesSettings.DataType == ChartCashItemSeriesDataType.Log)
                             fmt = chart.cashItemSeriesSettings.logDataConverter;
 

@@ -17,7 +17,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
     /// reads them back in ApplySettings. Theme-dependent colors are reset by OnThemeChanged, which
     /// the constructor also calls, so the derived drawing objects exist once construction finishes.
     /// </summary>
-    public class VolumeProfileContentSettings : ICustomizable, IThemeChanged, IDisposable
+    public partial class VolumeProfileContentSettings : ICustomizable, IThemeChanged, IDisposable
     {
         private bool _enabled;
         private VolumeAnalysisField _field;
@@ -672,7 +672,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
                 // One line-options value produces three drawing objects: a plain pen, a border pen
                 // with the chosen width and dash style, and a solid brush.
                 ValueAreaVAHPen = new(value.Color);
-                ValueAreaVAHBordersPen = new(value.Color, value.Width) { DashStyle = value.LineStyle };
+                ValueAreaVAHBordersPen = new(value.Color, value.Width) { DashStyle = value.LineStyle.ToDashStyle() };
                 ValueAreaVAHSolidBrush = new(value.Color);
             }
         }
@@ -684,7 +684,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
             {
                 _valueAreaVALLineOptions = value;
                 ValueAreaVALPen = new(value.Color);
-                ValueAreaVALBordersPen = new(value.Color, value.Width) { DashStyle = value.LineStyle };
+                ValueAreaVALBordersPen = new(value.Color, value.Width) { DashStyle = value.LineStyle.ToDashStyle() };
                 ValueAreaVALSolidBrush = new(value.Color);
             }
         }
@@ -786,7 +786,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
             set
             {
                 _borderLineOptions = value;
-                BorderPen = new(value.Color, value.Width) { DashStyle = value.LineStyle };
+                BorderPen = new(value.Color, value.Width) { DashStyle = value.LineStyle.ToDashStyle() };
             }
         }
 
@@ -796,7 +796,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
             set
             {
                 _pocBorderLineOptions = value;
-                PocBorderPen = new(value.Color, value.Width) { DashStyle = value.LineStyle };
+                PocBorderPen = new(value.Color, value.Width) { DashStyle = value.LineStyle.ToDashStyle() };
             }
         }
 
@@ -806,7 +806,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
             set
             {
                 _pocBorderLineOptions2 = value;
-                PocBorderPen2 = new(value.Color, value.Width) { DashStyle = value.LineStyle };
+                PocBorderPen2 = new(value.Color, value.Width) { DashStyle = value.LineStyle.ToDashStyle() };
             }
         }
 

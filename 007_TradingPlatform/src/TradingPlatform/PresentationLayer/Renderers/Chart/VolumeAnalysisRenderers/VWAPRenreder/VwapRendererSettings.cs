@@ -642,7 +642,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
                     // A "None" selection has a null Value, so the lookup key is null. Whatever the
                     // session collection returns for that key becomes the template, and comparing
                     // it to the current one decides whether a recalculation is needed.
-                    var sessionTemplate = Core.Instance.CustomSessions[sessionSI.Value?.ToString()];
+                    var sessionTemplate = Core.Instance.CustomSessions[sessionSI.Value?.ToString()] as CustomSessionsContainer;
                     if (sessionTemplate != this.CustomSessionTemplate)
                     {
                         this.CustomSessionTemplate = sessionTemplate;
