@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 	/// <summary>
 	/// Renderer that draws power trades areas
 	/// </summary>
-	public class ChartPowerTradesRenderer : ChartBaseRenderer, ICurrentSymbol
+	public partial class ChartPowerTradesRenderer : ChartBaseRenderer, ICurrentSymbol
 	{
 		/// <summary>
 		/// Power trades renderer name

@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// also checks the latest bar against enabled alert settings and fires each alert at most once
     /// per bar.
     /// </summary>
-    public class ChartTimeHistogramRenderer : VolumeAnalysisBaseRenderer
+    public partial class ChartTimeHistogramRenderer : VolumeAnalysisBaseRenderer
     {
         public const string RENDERER_NAME = "Time histogram";
         private const float BAR_MARGIN = 1.0f;

@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>
     /// Represents a renderer for displaying VWAP (Volume-Weighted Average Price) on a chart.
     /// </summary>
-    public class ChartVwapRenderer : VolumeAnalysisBaseRenderer, ICurrentSymbol
+    public partial class ChartVwapRenderer : VolumeAnalysisBaseRenderer, ICurrentSymbol
     {
         /// <summary>
         /// Specifies the name of the VWAP renderer.

@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
     /// <summary>
     /// The volume profile utils class
     /// </summary>
-    public static class VolumeProfileUtils
+    public static partial class VolumeProfileUtils
     {
         /// <summary>
         /// The minimal height of Volume Profile bar
