@@ -4,6 +4,6 @@ namespace TradingPlatform.BusinessLayer;
 /// How a book is to be aggregated (see DepthOfMarket.GetDepthOfMarketAggregatedCollections). The callers in the build
 /// pass none (null): the book by price level.
 /// </summary>
-public class GetDepthOfMarketParameters
+public partial class GetDepthOfMarketParameters
 {
 }

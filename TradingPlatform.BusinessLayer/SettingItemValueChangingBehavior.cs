@@ -20,4 +20,5 @@ public enum SettingItemValueChangingBehavior
     NewVersion,
     OnNextEvent,
     Manual,
+    Full,
 }

@@ -584,7 +584,7 @@ namespace ImbalanceInfo
             {
                 // Lookups go by the localized name strings, so the getter and setter have to use
                 // the same name methods for the values to round-trip.
-                IDictionary<string, SettingItem> dictionary = new SettingsHolder(value);
+                Dictionary<string, SettingItem> dictionary = new SettingsHolder(value);
                 if (dictionary.TryGetValue(LocalizedStrings.EnabledName(), out var value2))
                 {
                     Enabled = (bool)value2.Value;

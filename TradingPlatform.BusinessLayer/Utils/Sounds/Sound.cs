@@ -14,6 +14,8 @@ public static class Sound
     public const string OrderRejected = "{OrderRejected}";
     public const string PositionClosed = "{PositionClosed}";
     public const string UpdateAvailable = "{UpdateAvailable}";
+    public const string DeltaUpALert = "{DeltaUpALert}"; // the power trades' delta signals (h/chartA)
+    public const string DeltaDownALert = "{DeltaDownALert}";
 
     /// <summary>The file each sound plays unless the user picks another (its name, relative to the sounds folder).</summary>
     public static readonly IReadOnlyDictionary<string, string> Defaults = new Dictionary<string, string>
@@ -26,5 +28,7 @@ public static class Sound
         [OrderRejected] = OrderRejected,
         [PositionClosed] = PositionClosed,
         [UpdateAvailable] = UpdateAvailable,
+        [DeltaUpALert] = DeltaUpALert,
+        [DeltaDownALert] = DeltaDownALert,
     };
 }

@@ -1,6 +1,8 @@
 // Chart centre (h/chartA): what the cluster chart reads of a profile content: its extension lines (its misc settings
 // when they are extension lines) and its value alerts.
+global using VolumeProfileCustomColoringManager = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.CustomColoringManager;
 using System.Collections.Generic;
+using System.Drawing;
 using System.Drawing.Drawing2D;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
@@ -15,6 +17,21 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
         internal List<VolumeProfileAlertSettings> Alerts { get; } = new List<VolumeProfileAlertSettings>();
 
         internal IEnumerable<VolumeProfileAlertSettings> GetAlerts() => this.Alerts;
+
+        /// <summary>A content with its own custom colouring manager (the footprint's general content; null: its own new one).</summary>
+        internal VolumeProfileContentSettings(int index, CustomColoringManager coloringManager, bool ownColoringManager = true)
+            : this(index, (VolumeProfileMiscSettings)null)
+        {
+            if (coloringManager != null && ownColoringManager)
+            {
+                this.coloringManager = coloringManager;
+                this.coloringManager.DataSource = this.Field;
+            }
+        }
+
+        internal Pen GridPen => this.gridPen;
+
+        internal CustomColoringManager CUSTOM_CELL_COLOR_MANAGER => this.coloringManager;
     }
 
     internal static class VolumeProfileMiscSettingsExtensions

@@ -972,10 +972,10 @@ public abstract class ChartSideProfileRenderer : VolumeAnalysisBaseRenderer
         set
         {
             var settingsHolder = new SettingsHolder(value);
-            if (settingsHolder.TryGetValue(LabelsResourceService.HistogramSource, out var field))
+            if (settingsHolder.TryGetValue(LabelsResourceService.HistogramSource, out var @field))
             {
                 // The stored value is unboxed as int first, then cast to the enum.
-                this.Field = (VolumeAnalysisField)(int)((SelectItem)field.Value).Value;
+                this.Field = (VolumeAnalysisField)(int)((SelectItem)@field.Value).Value;
             }
 
             if (settingsHolder.TryGetValue(LabelsResourceService.SessionTemplate, out var sessionTemplate))

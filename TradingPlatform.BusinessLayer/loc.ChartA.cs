@@ -1,0 +1,10 @@
+namespace TradingPlatform.BusinessLayer
+{
+    // The chart's texts that may be the user's own (h/chartA).
+    public static partial class loc
+    {
+        /// <summary>The text of a key; a user-defined text is kept as the user wrote it.</summary>
+        public static string _(string key, LocalizationProtectionMode protectionMode) =>
+            protectionMode == LocalizationProtectionMode.UserDefined ? key : _(key);
+    }
+}
