@@ -7,6 +7,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
 using TradingPlatform.PresentationLayer.Plugins.VolumeProfile;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnalysis;
@@ -65,9 +66,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 		/// </summary>
 		private void InitializeColumnsSettings()
 		{
-			ColumnsSettings = [];
+			ColumnsSettings = new Dictionary<BarStatisticField, ChartBarStatisticRendererColumnSettings>();
 			foreach (var volumeAnalysisField in VolumeProfileUtils.VolumeAnalysisResultItemFieldTypes(
-				         useInDelta: true, useSubFields: true, useCv: false, useTechnical: true))
+				         includeCumulativeDelta: true, includeBuySellVolume: true, includeOpenInterest: false, includeMinAndMaxDeltas: true))
 			{
 				if (VolumeAnalysisResultConverter(volumeAnalysisField, out BarStatisticField barField))
 				{

@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
     /// Per-price profile built by Create: one item per price level in order, with running maxima,
     /// minimum, price bounds and the totals the value area is measured against.
     /// </summary>
-    class VolumeProfileData
+    partial class VolumeProfileData
     {
         System.Collections.Generic.List<난.난났> dataItems;
         double maxItem;
