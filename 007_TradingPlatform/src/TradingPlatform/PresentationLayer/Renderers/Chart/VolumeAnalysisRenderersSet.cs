@@ -1017,7 +1017,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // at that moment.
                     if (((IList<SettingItem>)clusterGroup.Value).GetItemByName(Localization.VolumeAnalysisSettingNames.ClusterChartVisible) is SettingItemBooleanSwitcher switcher)
                     {
-                        this.ClusterVisible = (bool)switcher;
+                        this.ClusterVisible = (bool)switcher.Value;
                     }
 
                     ClusterChartRenderer.Settings = (List<SettingItem>)clusterGroup.Value;
