@@ -15,4 +15,12 @@ public enum SettingItemValueChangingBehavior
     ImmediatelyAfterEndEditOnly = OnLostFocus,
     /// <summary>The editor changes no value: its owner applies values itself (the news panel's feed settings).</summary>
     Forbidden = 4,
+    // the volume-analysis files' names (h/chartA)
+    Simple = 100,
+    Restart,
+    AllSettings,
+    NewVersion,
+    OnNextEvent,
+    Manual,
+    Full,
 }

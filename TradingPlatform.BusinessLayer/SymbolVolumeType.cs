@@ -25,4 +25,5 @@ public enum SymbolVolumeType
     Currency = 4,
     // 046's time and sales: a symbol whose trades carry real volume (not ticks)
     TRUE_VOLUME = Volume,
+    Unknown = 5, // the volume profile's fields for no particular symbol (h/chartA)
 }

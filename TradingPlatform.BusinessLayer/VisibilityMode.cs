@@ -46,4 +46,7 @@ public enum VisibilityMode
     HiddenWithSettingsButton = HiddenInGUI,
     // the option desk's name: kept in settings, not shown
     HideVisualizing = HiddenInGUI,
+    // the volume-analysis files' names (h/chartA): kept in settings, not shown; a group shown without a visual group of its own
+    Collapsed = HiddenInGUI,
+    OnlyShow = VisibleInOnlyEditMode + 10,
 }
