@@ -39,4 +39,6 @@ public enum VisibilityMode
     All = ALL,
     // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
     HideAll = HiddenInGUI,
+    // the chart's per-window settings groups: kept in settings, their items not shown (h/chartC)
+    HiddenChildNodes = HiddenInGUI,
 }

@@ -23,7 +23,7 @@ public partial class FibonacciLevelOptions
 
     public FibonacciLevelOptions(double level) => this.Level = level;
 
-    public FibonacciLevelOptions Clone() => new(this.Level)
+    public virtual FibonacciLevelOptions Clone() => new(this.Level)
     {
         IsEnabled = this.IsEnabled,
         UseCustom = this.UseCustom,

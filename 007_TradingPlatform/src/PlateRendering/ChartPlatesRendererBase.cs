@@ -26,6 +26,11 @@ internal abstract class ChartPlatesRendererBase<T> : IThemeChanged, IDisposable 
 
 	protected T hoveredPlate;
 
+	// The names the panels (IndicatorPlatesPanel, OverlayPlatesPanel) read the hovered plate and the chart under.
+	protected T 낒냡냭 => hoveredPlate;
+
+	protected Chart 낒냡낤 => chart;
+
 	private readonly StringFormat centerFormat;
 
 	private readonly StringFormat leftFormat;

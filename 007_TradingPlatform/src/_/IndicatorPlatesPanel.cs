@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using 난;
+using PlateRendering;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Native;
@@ -16,7 +17,7 @@ namespace 너
 	/// Plate panel for indicator labels; its context menu acts on the hovered plate's renderer and
 	/// offers per-indicator templates.
 	/// </summary>
-	internal sealed class IndicatorPlatesPanel : 난냅<PlateIndicator>
+	internal sealed class IndicatorPlatesPanel : ChartPlatesRendererBase<PlateIndicator>
 	{
 		protected override string CollapseButtonGlyph
 		{
@@ -35,7 +36,7 @@ namespace 너
 		/// Menu items are built fresh on every right-click, so the template list always reflects
 		/// the templates stored at that moment.
 		/// </summary>
-		protected override NativeContextMenu 낿(NativeMouseEventArgs e, ChartBase chart)
+		protected override NativeContextMenu CreateContextMenu(NativeMouseEventArgs e, ChartBase chart)
 		{
 			List<NativeMenuItem> list = new List<NativeMenuItem>
 			{
@@ -122,17 +123,17 @@ namespace 너
 			};
 		}
 
-		protected override void 낿(PlateIndicator plate)
+		protected override void ToggleVisibility(PlateIndicator plate)
 		{
 			낒냡낤.CommandProcessor.ExecuteCommand(new ChangeIndicatorVisibilityChartCommand(plate.Renderer));
 		}
 
-		protected override void 낒(PlateIndicator plate)
+		protected override void Remove(PlateIndicator plate)
 		{
 			낒냡낤.CommandProcessor.ExecuteCommand(new RemoveIndicatorChartCommand(낒냡낤, plate.Renderer));
 		}
 
-		protected override void 낭(PlateIndicator plate)
+		protected override void OpenSettings(PlateIndicator plate)
 		{
 			낒냡낤.CommandProcessor.ExecuteCommand(new ShowIndicatorSettingsChartCommand(plate.Renderer));
 		}
@@ -140,7 +141,7 @@ namespace 너
 		/// <summary>
 		/// Visibility is read from the renderer, matching what the visibility command toggles.
 		/// </summary>
-		protected override bool 넌(PlateIndicator plate)
+		protected override bool IsPlateVisible(PlateIndicator plate)
 		{
 			return plate.Renderer.Visible;
 		}

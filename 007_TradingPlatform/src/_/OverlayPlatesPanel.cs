@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using 난;
+using PlateRendering;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
@@ -14,7 +15,7 @@ namespace 너
 	/// Plate panel for overlay labels; a selected, visible, unhovered plate is drawn with the theme
 	/// accent brush.
 	/// </summary>
-	internal class OverlayPlatesPanel : 난냅<PlateOverlay>
+	internal class OverlayPlatesPanel : ChartPlatesRendererBase<PlateOverlay>
 	{
 		private Brush selectedBrush;
 
@@ -35,18 +36,18 @@ namespace 너
 		/// Overlays whose main series is not a cash item series are drawn directly by the plate
 		/// with an empty rectangle instead of going through the shared panel drawing.
 		/// </summary>
-		internal override void 낿(Graphics gr, ChartWindow window, Pen pen, Brush brush, PlateOverlay plate, ChartCashItemSeries series, Point location)
+		internal override void DrawPlate(Graphics gr, ChartWindow window, Pen pen, Brush brush, PlateOverlay plate, ChartCashItemSeries series, Point location)
 		{
 			ChartCashItemSeries chartCashItemSeries = (object)plate.ChartOverlay.MainPriceRenderer.Series as ChartCashItemSeries;
 			if (chartCashItemSeries != null)
 			{
 				// Hover keeps the normal brush so the hover highlight wins over the selection
 				// colour.
-				if (!plate.Hover && plate.Selected && 넌(plate))
+				if (!plate.Hover && plate.Selected && IsPlateVisible(plate))
 				{
 					brush = selectedBrush;
 				}
-				base.낿(gr, window, pen, brush, plate, chartCashItemSeries, location);
+				base.DrawPlate(gr, window, pen, brush, plate, chartCashItemSeries, location);
 			}
 			else
 			{
@@ -62,7 +63,7 @@ namespace 너
 			selectedBrush = new SolidBrush(Application.Instance.Themes.SelectedTheme.AccentTextColor);
 		}
 
-		protected override NativeContextMenu 낿(NativeMouseEventArgs e, ChartBase chart)
+		protected override NativeContextMenu CreateContextMenu(NativeMouseEventArgs e, ChartBase chart)
 		{
 			List<NativeMenuItem> list = new List<NativeMenuItem>
 			{
@@ -78,17 +79,17 @@ namespace 너
 			};
 		}
 
-		protected override void 낿(PlateOverlay plate)
+		protected override void ToggleVisibility(PlateOverlay plate)
 		{
 			낒냡낤.CommandProcessor.ExecuteCommand(new ChangeOverlayVisibilityChartCommand(plate.ChartOverlay));
 		}
 
-		protected override void 낒(PlateOverlay plate)
+		protected override void Remove(PlateOverlay plate)
 		{
 			낒냡낤.CommandProcessor.ExecuteCommand(new RemoveOverlayChartCommand(plate.ChartOverlay));
 		}
 
-		protected override void 낭(PlateOverlay plate)
+		protected override void OpenSettings(PlateOverlay plate)
 		{
 			낒냡낤.CommandProcessor.ExecuteCommand(new ShowOverlaySettingsChartCommand(plate.ChartOverlay));
 		}
@@ -96,12 +97,12 @@ namespace 너
 		/// <summary>
 		/// Makes the plate the active overlay; the parameter is not used.
 		/// </summary>
-		protected override void 낿(PlateOverlay plate, object? parameter = null)
+		protected override void OnPlateClick(PlateOverlay plate, object? parameter = null)
 		{
 			낒냡낤.CommandProcessor.ExecuteCommand(new SetActiveOverlayPlateChartCommand(plate));
 		}
 
-		protected override bool 넌(PlateOverlay plate)
+		protected override bool IsPlateVisible(PlateOverlay plate)
 		{
 			return plate.ChartOverlay.MainPriceRenderer.Visible;
 		}

@@ -67,7 +67,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             ChartID = BitConverter.ToInt64(Guid.NewGuid().ToByteArray());
             cashItem = CashItemFactory();
             GetOrderParametersObject = getOrderParametersObject;
-            this.formattedValueProvider = formattedValueProvider;
+            this._formattedValueProvider = formattedValueProvider;
 
             undoRedo = new ChartUndoRedo
             {

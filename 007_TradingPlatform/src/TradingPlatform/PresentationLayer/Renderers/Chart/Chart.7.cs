@@ -85,7 +85,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
                     // past the end still gets a home.
                     while (indicatorRenderer.WindowsNumber >= windowsContainer.Windows.Count)
                     {
-                        AddNewWindow();
+                        AddChartWindow();
                     }
                     windowsContainer.Windows[indicatorRenderer.WindowsNumber].IndicatorStorageRenderer.Indicators.Add(indicatorRenderer);
                 }
@@ -106,7 +106,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
         }
         for (int w = 0; w < pw.Count; w++)
         {
-            RemoveWindow(pw[w]);
+            RemoveChartWindow(pw[w]);
         }
         // After removals the windows shift down, so each renderer's WindowsNumber is rewritten to
         // its window's new index.

@@ -8,6 +8,7 @@ using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow;
+using 너;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -109,9 +110,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 		{
 			ownerChart = chart;
 			indicatorPlates = new IndicatorPlatesPanel(ownerChart);
-			indicatorPlates.낿(new Action(OnObjectManagerRequested));
+			indicatorPlates.MoreClicked += OnObjectManagerRequested;
 			overlayPlates = new OverlayPlatesPanel(ownerChart);
-			overlayPlates.낿(new Action(OnObjectManagerRequested));
+			overlayPlates.MoreClicked += OnObjectManagerRequested;
 			AlignmentMode = ChartPlateRendererAlignmentMode.Vertical;
 			ThemeChanged(applyToTable: false);
 		}
@@ -140,7 +141,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				// above their own minimum height; e.g. bottom 500, indicator need 120, start 15,
 				// overlay need 60 gives max(380, 75) = 380.
 				int y = (indicatorPlates.HasItems ? Math.Max(window.ClientRectangle.Bottom - indicatorPlates.RequiredMinHeight, num + overlayPlates.RequiredMinHeight) : window.ClientRectangle.Bottom);
-				overlayPlates.낿(gr, window, num, rectangle.Right, y, chartCashItemSeries, mouseLocation);
+				overlayPlates.Draw(gr, window, num, rectangle.Right, y, chartCashItemSeries, mouseLocation);
 			}
 			if (indicatorPlates.HasItems)
 			{
@@ -150,7 +151,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 					// the computed limit.
 					num = overlayPlates.BottomY + 1;
 				}
-				indicatorPlates.낿(gr, window, num, rectangle.Right, window.ClientRectangle.Bottom, chartCashItemSeries, mouseLocation);
+				indicatorPlates.Draw(gr, window, num, rectangle.Right, window.ClientRectangle.Bottom, chartCashItemSeries, mouseLocation);
 			}
 			gr.ResetClip();
 		}
@@ -170,7 +171,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			}
 			// Overlay panel is checked first, matching the drawing order where overlays sit above
 			// indicators.
-			return overlayPlates.냯() ?? indicatorPlates.냯();
+			return overlayPlates.GetTooltip() ?? indicatorPlates.GetTooltip();
 		}
 
 		public override NativeContextMenu GetContextMenu(NativeMouseEventArgs e, ChartBase chart)
@@ -182,11 +183,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			// Overlay hover takes precedence; otherwise the base menu is used.
 			if (overlayPlates.HasHoveredPlate)
 			{
-				return overlayPlates.낒(e, chart);
+				return overlayPlates.GetContextMenu(e, chart);
 			}
 			if (indicatorPlates.HasHoveredPlate)
 			{
-				return indicatorPlates.낒(e, chart);
+				return indicatorPlates.GetContextMenu(e, chart);
 			}
 			return base.GetContextMenu(e, chart);
 		}
@@ -226,8 +227,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 		{
 			ownerChart = null;
 			// Handlers are detached before the panels are disposed.
-			overlayPlates.낒(new Action(OnObjectManagerRequested));
-			indicatorPlates.낒(new Action(OnObjectManagerRequested));
+			overlayPlates.MoreClicked -= OnObjectManagerRequested;
+			indicatorPlates.MoreClicked -= OnObjectManagerRequested;
 			overlayPlates?.Dispose();
 			indicatorPlates?.Dispose();
 			base.Dispose();
@@ -241,7 +242,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				return false;
 			}
 			// Short-circuits: overlays only get the click when indicators did not handle it.
-			return indicatorPlates.낒(e) || overlayPlates.낒(e);
+			return indicatorPlates.OnMouseDown(e) || overlayPlates.OnMouseDown(e);
 		}
 
 		public override bool ProcessMouseMove(ChartMouseNativeEventArgs e)
@@ -251,13 +252,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				return false;
 			}
 			// Only one panel keeps a hovered plate: a hit in one clears the other.
-			if (overlayPlates.낿(e))
+			if (overlayPlates.OnMouseMove(e))
 			{
-				indicatorPlates.낣();
+				indicatorPlates.ClearHover();
 			}
-			else if (indicatorPlates.낿(e))
+			else if (indicatorPlates.OnMouseMove(e))
 			{
-				overlayPlates.낣();
+				overlayPlates.ClearHover();
 			}
 			mouseLocation = e.Location;
 			return base.ProcessMouseMove(e);
@@ -266,8 +267,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 		public override void ProcessMouseLeave(NativeMouseEventArgs e)
 		{
 			base.ProcessMouseEnter(e);
-			overlayPlates.낣();
-			indicatorPlates.낣();
+			overlayPlates.ClearHover();
+			indicatorPlates.ClearHover();
 			mouseLocation = Point.Empty;
 		}
 
@@ -297,12 +298,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 		public void UpdatePlateIndicators(List<PlateIndicator> plates)
 		{
-			indicatorPlates.낿(plates);
+			indicatorPlates.SetPlates(plates);
 		}
 
 		public void UpdatePlateOverlays(List<PlateOverlay> plates)
 		{
-			overlayPlates?.낿(plates);
+			overlayPlates?.SetPlates(plates);
 		}
 
 		private void OnObjectManagerRequested()
