@@ -12,4 +12,7 @@ public enum BusinessObjectState
     Disconnected,
     // 046's Trading Simulator panel's name (h/sim)
     Active = Real,
+    // the chart's names (h/chartC): a symbol complete with its own data; a removed object
+    Complete = 5,
+    Removed = Deleted,
 }

@@ -26,4 +26,8 @@ public enum HistoryType
     // 007's simulation controls' names (h/sim)
     Trades = Last,
     OpenInterest = 8,
+    // the chart centre's names (h/chartC): trades history, a symbol's quotes as market depth, the bid/ask midpoint
+    LastAndVolume = Last,
+    MarketDepth = 9,
+    BidAskAverage = Midpoint,
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Utils;
 
 /// <summary>A closed range of values [From, To]; the default (or a reversed) range is empty.</summary>
-public readonly struct Interval<T> : IEquatable<Interval<T>>
+public readonly partial struct Interval<T> : IEquatable<Interval<T>>
     where T : IComparable<T>
 {
     public T From { get; }

@@ -12,7 +12,7 @@ namespace 냣
         {
         }
 
-        protected override string 낿(너.너낳 a)
+        protected override string 낿(너.MeasureData a)
         {
             var p1 = a.MouseDownPosition;
             var p2 = a.CurrentMousePosition;
@@ -34,7 +34,7 @@ namespace 냣
         {
         }
 
-        protected override string 낿(너.너낳 a)
+        protected override string 낿(너.MeasureData a)
         {
             // Both ends are inclusive: bars 10 to 14 count 5.
             return (a.Bars.Max - a.Bars.Min + 1).ToString();
@@ -44,7 +44,7 @@ namespace 냣
 
 namespace 냤
 {
-    internal class 냤냾 : 냤낟
+    internal class 냤냾 : VolumeAnalysisFieldMetric
     {
         protected override string LabelText => g.qf.날낤();
         protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.BuyVolume;
@@ -54,13 +54,13 @@ namespace 냤
         {
         }
 
-        protected override double? 낿(VolumeAnalysisData a)
+        protected override double? GetValue(VolumeAnalysisData a)
         {
             return a?.Total?.BuyVolume;
         }
     }
 
-    internal class 냤낖 : 냤낟
+    internal class 냤낖 : VolumeAnalysisFieldMetric
     {
         protected override string LabelText => g.qf.냎낾();
         protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.Delta;
@@ -70,13 +70,13 @@ namespace 냤
         {
         }
 
-        protected override double? 낿(VolumeAnalysisData a)
+        protected override double? GetValue(VolumeAnalysisData a)
         {
             return a?.Total?.Delta;
         }
     }
 
-    internal class 냤냖 : 넎.넎냺
+    internal class 냤냖 : 넎.VolumeAnalysisMetric
     {
         protected override string LabelText => g.qf.냎낻();
 
@@ -85,14 +85,14 @@ namespace 냤
         {
         }
 
-        protected override string 낿(너.너낳 a)
+        protected override string 낿(너.MeasureData a)
         {
             // Null hides the row when no bars are found. A failed history check shows its error
             // text instead of a number.
-            if (!((냣.냣낱)this).낿(a, out var detectedBars))
+            if (!TryGetBarRange(a, out var detectedBars))
                 return null;
 
-            if (!낿(a.Series.CashItem.historicalData, out var error))
+            if (!IsVolumeAnalysisReady(a.Series.CashItem.historicalData, out var error))
                 return error;
 
             double volumeSum = 0;
@@ -114,7 +114,7 @@ namespace 냤
         }
     }
 
-    internal class 냤냄 : 넎.넎냺
+    internal class 냤냄 : 넎.VolumeAnalysisMetric
     {
         protected override string LabelText => g.qf.냎냱();
 
@@ -123,12 +123,12 @@ namespace 냤
         {
         }
 
-        protected override string 낿(너.너낳 a)
+        protected override string 낿(너.MeasureData a)
         {
-            if (!((냣.냣낱)this).낿(a, out var detectedBars))
+            if (!TryGetBarRange(a, out var detectedBars))
                 return null;
 
-            if (!낿(a.Series.CashItem.historicalData, out var error))
+            if (!IsVolumeAnalysisReady(a.Series.CashItem.historicalData, out var error))
                 return error;
 
             double deltaTradesSum = 0;

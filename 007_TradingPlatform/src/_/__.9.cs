@@ -190,29 +190,29 @@ namespace 냣
             allMetrics = new 냣냎[]
             {
                 new 냣낪(rulerSettings) { Visible = true },
-                new 냣넂(rulerSettings) { Visible = true },
-                new 냣냷(rulerSettings) { Visible = false },
-                new 냣냌(rulerSettings) { Visible = true },
-                new 냣냊(rulerSettings) { Visible = true },
-                new 냣냛(rulerSettings) { Visible = false },
+                new PriceDeltaDistance(rulerSettings) { Visible = true },
+                new PercentRiskDistance(rulerSettings) { Visible = false },
+                new TicksRiskDistance(rulerSettings) { Visible = true },
+                new TimeRiskDistance(rulerSettings) { Visible = true },
+                new PriceRiskDistance(rulerSettings) { Visible = false },
                 new 냣낯(rulerSettings) { Visible = false },
 
-                new 냣냓(rulerSettings, MoneyValueMetricMode.SelectedQuantity) { Visible = true },
-                new 냣냓(rulerSettings, MoneyValueMetricMode.OneLotQuantity) { Visible = true },
-                new 냣낧(rulerSettings) { Visible = false },
+                new MoneyRiskDistance(rulerSettings, MoneyValueMetricMode.SelectedQuantity) { Visible = true },
+                new MoneyRiskDistance(rulerSettings, MoneyValueMetricMode.OneLotQuantity) { Visible = true },
+                new SizeByRisk(rulerSettings) { Visible = false },
 
-                new 넎.넎냨(rulerSettings) { Visible = false },
-                new 넎.넎낳(rulerSettings) { Visible = false },
-                new 넎.넎넆(rulerSettings) { Visible = false },
+                new 넎.Ticks(rulerSettings) { Visible = false },
+                new 넎.Delta(rulerSettings) { Visible = false },
+                new 넎.MaxAmountByBalanceRAM(rulerSettings) { Visible = false },
 
                 new 냤.냤냾(rulerSettings) { Visible = false },
-                new 냤.냤넃(rulerSettings) { Visible = false },
+                new 냤.SellVolume(rulerSettings) { Visible = false },
                 new 냤.냤낖(rulerSettings) { Visible = false },
                 new 냤.냤냖(rulerSettings) { Visible = false },
                 new 냤.냤냄(rulerSettings) { Visible = false },
-                new 냤.냤냋(rulerSettings) { Visible = false },
+                new 냤.DeltaTradesRate(rulerSettings) { Visible = false },
 
-                new 냣냲(rulerSettings) { Visible = false }
+                new MaxBalanceDangerByRisk(rulerSettings) { Visible = false }
             };
             // visibleMetrics must exist before the first draw.
             UpdateVisibleMetrics();
@@ -270,7 +270,7 @@ namespace 냣
                 // slightly off the tick grid. With tick 0.25, 101.00 minus 100.25 gives 0.75.
                 var priceDelta = a.Model.Symbol.RoundPriceToTickSize(toPrice - fromPrice, tickSz);
 
-                var input = new 너.너낳
+                var input = new 너.MeasureData
                 {
                     MouseDownPosition = MouseDownPosition,
                     CurrentMousePosition = CurrentMousePosition,

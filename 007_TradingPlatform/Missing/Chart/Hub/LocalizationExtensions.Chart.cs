@@ -6,6 +6,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         public static string Localized(this string key) => TradingPlatform.BusinessLayer.LocalizationExtensions.Localize(key);
 
+        // the chart's settings texts name their localization context (h/chartC)
+        public static string Localized(this string key, string context) => TradingPlatform.BusinessLayer.loc._(key, null, context);
+
         public static string localizeTool(this string key) => TradingPlatform.BusinessLayer.LocalizationExtensions.Localize(key);
     }
 }

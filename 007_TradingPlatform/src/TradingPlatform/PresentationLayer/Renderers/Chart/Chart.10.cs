@@ -300,7 +300,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.RemoveAllIndicators(true);
 
             // Restore indicators, signals and tools
-            this.RestoreSettings(sh);
+            this.AddIndicatorsFromSettings(sh);
         }
 
         private void SaveTemplate(IList<SettingItem> settings)
@@ -314,7 +314,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;
 
             // Restore indicators, signals and tools only
-            this.RestoreSettings(sh);
+            this.AddIndicatorsFromSettings(sh);
         }
 
         private sealed class IndicatorRestoreItem

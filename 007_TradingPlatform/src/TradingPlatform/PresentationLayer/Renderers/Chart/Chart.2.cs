@@ -69,14 +69,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             GetOrderParametersObject = getOrderParametersObject;
             this._formattedValueProvider = formattedValueProvider;
 
-            undoRedo = new ChartUndoRedo
+            _commandProcessor = new ChartCommandProcessor
             {
                 IsUndoRedoAllowed = false
             };
 
             alertsToolsCache = new AlertsToolsCache(this);
             dataCacheToolsManagers = new DataCacheToolsManagers(this);
-            NewToolStrategy = new ChartNewToolStrategy(NewTool, this);
+            NewToolStrategy = new DrawingToolStrategy(NewTool, this);
             PowerTradesSettingsManager = new PowerTradesSettingsManager(this);
 
             priceScaleRendererSettings = new ChartPriceScaleRendererSettings();
@@ -133,7 +133,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // unsubscribed.
             Core.Instance.Indicators.ScriptUpdated += onIndicatorUpdated;
             ChartCrossHairSynchronizer.Instance.Updated += onCrosshairUpdated;
-            Core.Instance.Licences.LicenceRulesUpdated += OnLicenceRulesUpdate;
+            Core.Instance.Licences.LicenceRulesUpdated += AllLicenceRule_Updated;
         }
 
         private void OnLicenceRulesUpdate()
@@ -800,7 +800,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // the first visible, separate-scale overlay that matches the condition below.
                     if (ActiveOverlay == null || !ActiveOverlay.SeparateScale)
                     {
-                        ActiveOverlay = Overlays.FirstOrDefault(x => x.SeparateScale && !x.Hidden && x.Window != null && x.Series.Symbol != null && x.Series.Symbol.State == BusinessObjectState.Fake);
+                        ActiveOverlay = Overlays.FirstOrDefault(x => x.SeparateScale && x.MainPriceRenderer.Visible && x.Window != null && x.Symbol != null && x.Symbol.State == BusinessObjectState.Fake);
                     }
                     if (ActiveOverlay != null)
                     {

@@ -240,9 +240,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (Controller != null)
                 Controller = null;
 
-            Core.Instance.Indicators.ScriptUpdated -= Indicators_ScriptUpdated;
+            Core.Instance.Indicators.ScriptUpdated -= onIndicatorUpdated;
             // The crosshair handler is removed last, just before the base teardown.
-            ChartCrossHairSynchronizer.Instance.Updated -= Model_CrossHairChanged;
+            ChartCrossHairSynchronizer.Instance.Updated -= onCrosshairUpdated;
             base.Dispose();
         }
 
@@ -470,7 +470,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (!overlay.Allowed)
             {
                 string info = $"The current symbol & chart only support up to {overlayMaxLimit} overlays, but there're more overlays exist. You can check the Detach status on the Symbol code(Right Click on Symbol & Advanced Mode under the Symbol) or you can remove the addition Overlays";
-                Core.Instance.Licences.OnLicenceCheckError(info, String.Empty);
+                Core.Instance.Licences.OnLicenceCheckError(info, string.Empty);
 
                 // A restored overlay is still added, even when not allowed, so a saved layout
                 // keeps all its overlays. A new one is rejected with null.
@@ -578,9 +578,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         private int GetDetachedOverlaysCount()
         {
-            // An overlay counts as detached when its ActiveOverlay flag is false, whether or not
+            // An overlay counts as detached when it is not the chart's active overlay, whether or not
             // it is allowed.
-            return Overlays.Count(static x => x is { ActiveOverlay: false });
+            return Overlays.Count(x => x != ActiveOverlay);
         }
 
         private void UpdateDetachedOverlays()
@@ -592,7 +592,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 // We try to enable detached overlays
                 IEnumerable<ChartOverlay> detachedOverlaysToReactivate = Overlays
-                    .Where(static x => x is { ActiveOverlay: false, Allowed: false })
+                    .Where(x => x != ActiveOverlay && x is { Allowed: false })
                     .Take(overlayMaxLimit - detachedOverlaysCount);
 
                 foreach (ChartOverlay overlay in detachedOverlaysToReactivate)

@@ -637,7 +637,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                     if (newIndicator == null)
                     {
-                        newIndicator = Core.Instance.Indicators.CreateIndicator(indicatorItem.Name, String.Empty, String.Empty, ScriptCreationType.Diagnostics);
+                        newIndicator = Core.Instance.Indicators.CreateIndicator(indicatorItem.Name, string.Empty, string.Empty, ScriptCreationType.Diagnostics);
                     }
 
                     if (newIndicator == null)

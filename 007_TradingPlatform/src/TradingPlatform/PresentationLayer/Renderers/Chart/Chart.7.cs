@@ -431,7 +431,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
         get
         {
             int result;
-            if (MarginRightMeasurement == ChartMarginMeasurement.Percents)
+            if (MarginRightMeasurement == ChartMarginMeasurement.Percentage)
             {
                 // Percent margin is converted to whole bars and rounded up. Example: width 800,
                 // XScale 8, MarginRight 10 gives ceil(100 * 10 / 100) = 10 bars. Below 30 pixels
@@ -481,7 +481,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
         // The double target is truncated toward zero here, so callers that want rounding round
         // before calling.
         mainWindow.i1 = (int)newI1;
-        OnVisibleRangeChanged();
+        CallOnRangeChanged();
         return true;
     }
 

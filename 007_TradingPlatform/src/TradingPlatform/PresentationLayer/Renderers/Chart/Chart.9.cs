@@ -33,7 +33,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 Text = loc._("Store in clipboard: ") + Instrument.FormatPrice(Instrument.RoundPriceToTickSize(GetCurrentHoveredPrice(HoverWindow), Model.CurrentSymbolTickSize)),
                 Tag = Instrument.RoundPriceToTickSize(GetCurrentHoveredPrice(HoverWindow), Model.CurrentSymbolTickSize),
-                Action = 냎
+                Action = CopyPriceToClipboard
             };
         }
         private NativeMenuItem CreateInstrumentItem(Symbol symbol)
@@ -54,7 +54,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // The current indicator settings are captured first and then passed inside the save
             // command.
-            var settings = 냋();
+            var settings = GetIndicatorsSettings();
 
             var command = new ApplicationCommandSaveIndicatorsTemplate { IndicatorsSettings = settings };
             Application.Instance.SendCommand(command);
@@ -66,7 +66,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             var command = new ApplicationCommandGetSettingsFromIndicatorsTemplate
             {
                 TemplateName = item.Tag.ToString(),
-                Callback = 낿,
+                Callback = SaveTemplate,
             };
             Application.Instance.SendCommand(command);
         }
@@ -75,7 +75,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             var command = new ApplicationCommandGetSettingsFromIndicatorsTemplate
             {
                 TemplateName = item.Tag.ToString(),
-                Callback = 낒,
+                Callback = LoadTemplate,
             };
             Application.Instance.SendCommand(command);
         }

@@ -367,7 +367,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // The first non-null tooltip wins.
             foreach (ChartBaseRenderer renderer in this.낒냱냌)
             {
-                tooltip = renderer.GetTooltip(e);
+                tooltip = renderer.GetToolTip(e);
                 if (tooltip != null)
                     break;
             }

@@ -59,7 +59,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 SettingItemSeparatorGroup settingItemSeparatorGroup = new SettingItemSeparatorGroup(loc.@_(g.qf.냬냖(), null, g.qf.냡냔()), 30);
                 List<SettingItem> list = new List<SettingItem>();
                 List<SettingItem> list2 = list;
-                SettingItemLineOptions settingItem = new SettingItemLineOptions(g.qf.냡냦(), new Utils.LineOptions
+                SettingItemLineOptions settingItem = new SettingItemLineOptions(g.qf.냡냦(), new BusinessLayer.LineOptions
                 {
                     Color = this.ScaleGridColor,
                     LineStyle = this.ScaleGridStyle,
@@ -126,7 +126,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     Dictionary<string, SettingItem> dictionary = new SettingsHolder((IList<SettingItem>)val.Value);
                     // The grid line uses a pattern match, so a value of the wrong type is skipped.
                     // The keys below use hard casts instead.
-                    if (dictionary.TryGetValue(g.qf.냡냦(), out val) && val.Value is Utils.LineOptions lineOptions)
+                    if (dictionary.TryGetValue(g.qf.냡냦(), out val) && val.Value is BusinessLayer.LineOptions lineOptions)
                     {
                         this.ScaleGridWidth = lineOptions.Width;
                         this.ScaleGridColor = lineOptions.Color;
@@ -143,7 +143,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     }
                     if (dictionary.TryGetValue(g.qf.냡낛(), out val))
                     {
-                        Utils.LineOptions lineOptions2 = (Utils.LineOptions)val.Value;
+                        BusinessLayer.LineOptions lineOptions2 = (BusinessLayer.LineOptions)val.Value;
                         this.GridPriceHLColor = lineOptions2.Color;
                         this.GridPriceHighlightStyle = lineOptions2.LineStyle;
                         this.GridPriceHLWidth = lineOptions2.Width;

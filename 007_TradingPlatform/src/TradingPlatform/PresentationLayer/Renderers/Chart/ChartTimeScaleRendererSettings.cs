@@ -228,7 +228,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 });
 
                 layoutGroup = new SettingItemSeparatorGroup(loc._(StringId.GridLine), 30);
-                generalSettings.Add(new SettingItemLineOptions(StringId.SettingsGridLineOptions, new BusinessLayer.Utils.LineOptions
+                generalSettings.Add(new SettingItemLineOptions(StringId.SettingsGridLineOptions, new BusinessLayer.LineOptions
                 {
                     Color = ScaleGridColor,
                     LineStyle = ScaleGridStyle,
@@ -298,7 +298,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     {
                         // An "as" cast: if the stored value is not LineOptions, the next line
                         // throws a NullReferenceException.
-                        var lineOptions = item.Value as BusinessLayer.Utils.LineOptions;
+                        var lineOptions = item.Value as BusinessLayer.LineOptions;
                         ScaleGridWidth = lineOptions.Width;
                         ScaleGridColor = lineOptions.Color;
                         ScaleGridStyle = lineOptions.LineStyle;

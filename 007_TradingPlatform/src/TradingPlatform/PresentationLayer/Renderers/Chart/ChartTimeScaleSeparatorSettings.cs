@@ -266,7 +266,7 @@ public class ChartTimeScaleSeparatorSettings : ICustomizable, IThemeChanged
                 SeparatorGroup = separatorLineGroup,
             });
 
-            separatorsSettings.Add(new SettingItemLineOptions(StringId.SettingsLineOptions + SettingsKey, new BusinessLayer.Utils.LineOptions
+            separatorsSettings.Add(new SettingItemLineOptions(StringId.SettingsLineOptions + SettingsKey, new BusinessLayer.LineOptions
             {
                 Width = LineWidth,
                 Color = LineColor,
@@ -302,7 +302,7 @@ public class ChartTimeScaleSeparatorSettings : ICustomizable, IThemeChanged
             {
                 if (item2 is SettingItemLineOptions settingItemLineOptions)
                 {
-                    var lineOptions = settingItemLineOptions.Value as BusinessLayer.Utils.LineOptions;
+                    var lineOptions = settingItemLineOptions.Value as BusinessLayer.LineOptions;
                     LineWidth = lineOptions.Width;
                     LineColor = lineOptions.Color;
                     SeparatorsStyle = (int)lineOptions.LineStyle;

@@ -21,6 +21,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Manual = 1,
 
         [Description("Keep in view")]
-        KeepInView = 3
+        KeepInView = 3,
+
+        // the chart settings' name for the manual (fixed) scale (h/chartC)
+        Fixed = Manual
     }
 }

@@ -604,7 +604,7 @@ public class ChartWindowsContainerBase : IDisposable
         string tooltip = null;
         for (int n = 0; n < Renderers.Count; n++)
         {
-            tooltip = Renderers[n].GetTooltip(e);
+            tooltip = Renderers[n].GetToolTip(e);
             if (tooltip != null)
             {
                 return tooltip;
@@ -614,7 +614,7 @@ public class ChartWindowsContainerBase : IDisposable
         {
             foreach (var br in Windows[i].GetAllRenderers)
             {
-                tooltip = br.GetTooltip(e);
+                tooltip = br.GetToolTip(e);
                 if (tooltip != null)
                 {
                     return tooltip;

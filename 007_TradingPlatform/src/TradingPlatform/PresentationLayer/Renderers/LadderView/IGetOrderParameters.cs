@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
         /// <summary>
         /// Returns current parameters for order request.
         /// </summary>
-        PlaceOrderRequestParameters CurrentPlaceOrderParameters(OrderType orderType);
+        PlaceOrderRequestParameters CurrentPlaceOrderParameters(OrderType orderType = null);
 
         /// <summary>
         /// Starts visual trading process.

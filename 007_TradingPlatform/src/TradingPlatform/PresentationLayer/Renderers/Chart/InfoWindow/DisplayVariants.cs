@@ -7,6 +7,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow
     {
         Hidden, 
         SeparateWindow,
-        AttachedToCursor
+        AttachedToCursor,
+        Disabled = Hidden // the info window renderer's name (h/chartC)
     }
 }

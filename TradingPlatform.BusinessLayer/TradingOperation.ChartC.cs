@@ -1,0 +1,22 @@
+namespace TradingPlatform.BusinessLayer
+{
+    public partial class TradingOperation
+    {
+        /// <summary>Creating (placing) an order (the chart asks whether its order entry may place one).</summary>
+        public static TradingOperation Create { get; } = new(nameof(Create));
+    }
+
+    public sealed partial class RulesManager
+    {
+        /// <summary>Whether the operation is allowed for the account and symbol (the rule named after the operation).</summary>
+        public RuleCheckResult IsAllowed(TradingOperation operation, Account account, Symbol symbol) =>
+            this.IsAllowed(operation?.Name ?? nameof(TradingOperation.None), account, symbol);
+    }
+
+    /// <summary>The names of the trading rules the chart asks about.</summary>
+    public static class TradingRulesHelper
+    {
+        /// <summary>The rule placing an order is checked against (the operation Create's).</summary>
+        public static string GetPlaceOrderRule() => TradingOperation.Create.Name;
+    }
+}

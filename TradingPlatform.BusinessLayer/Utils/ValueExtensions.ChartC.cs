@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer
+{
+    public static class ValueExtensionsChartC
+    {
+        /// <summary>Whether the value equals one of the given ones (the chart's selector checks).</summary>
+        public static bool IsOneOf<T>(this T value, params T[] values) => values != null && values.Contains(value);
+    }
+}
