@@ -54,4 +54,6 @@ public enum SymbolType
     Commodity = Commodities,
     Spread = 132,
     Bundle,
+    // the chart's name (h/chartC): an option calendar spread strategy
+    OptionCalendarSpreadStrategy = 140,
 }

@@ -16,6 +16,7 @@ public enum TradingStatus
     TradingDisabled = Locked,
     Offline = Locked,
     Online = Allowed,
+    Connected = Allowed, // the chart's name (h/chartC)
 }
 
 public sealed partial class Core

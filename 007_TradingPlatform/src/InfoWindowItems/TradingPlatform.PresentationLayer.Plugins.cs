@@ -165,7 +165,7 @@ namespace InfoWindowItems
             }
             double value = base.Series.GetValue(data.BarIndex, 20);
             // NaN and default values show the placeholder text instead of a formatted number.
-            if (!TradingPlatform.BusinessLayer.DoubleExtensions.IsNanOrDefault(value))
+            if (!TradingPlatform.BusinessLayer.Utils.DoubleExtensions.IsNanOrDefault(value))
             {
                 return value.ToString(g.qf.냕넀());
             }
@@ -463,7 +463,7 @@ namespace InfoWindowItems
             }
             double value = base.Series.GetValue(data.BarIndex, 18);
             // Missing values (NaN or default) show the placeholder instead of a zero quantity.
-            if (!TradingPlatform.BusinessLayer.DoubleExtensions.IsNanOrDefault(value))
+            if (!TradingPlatform.BusinessLayer.Utils.DoubleExtensions.IsNanOrDefault(value))
             {
                 return base.chart.FormattedValueProvider.FormatQuantity(value, base.Symbol, false);
             }

@@ -74,12 +74,12 @@ namespace 너
 			list.Add(templatesItem);
 			// Each returned template gets its own submenu with apply, and two further actions that
 			// take only the template.
-			너넊[] templates = 난넅.Instance.낿(낒냡냭.Renderer);
+			DrawingTemplate[] templates = 난넅.Instance.낿(낒냡냭.Renderer);
 			for (int i = 0; i < templates.Length; i++)
 			{
 				// Copied into a loop-local so each submenu's delegates capture their own template
 				// rather than a shared loop variable.
-				너넊 template = templates[i];
+				DrawingTemplate template = templates[i];
 				templatesItem.Items.Add(new NativeMenuItem
 				{
 					Text = template.Name,

@@ -69,7 +69,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             GetOrderParametersObject = getOrderParametersObject;
             this._formattedValueProvider = formattedValueProvider;
 
-            _commandProcessor = new ChartCommandProcessor
+            _commandProcessor = new Commands.ChartCommandProcessor
             {
                 IsUndoRedoAllowed = false
             };
@@ -322,7 +322,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             MainWindow.IsMainWindow = true;
             windowsContainer.Windows.Add(MainWindow);
             VolumeAnalysisRenderersSet = new VolumeAnalysisRenderersSet(this);
-            VolumeAnalysisRenderersSet.ClusterVisibleChanged += OnTotalVisibilityChanged;
+            VolumeAnalysisRenderersSet.ClusterVisibleChanged += CorrectBarsWidthForClusterHistogram;
             InfoWindowRenderer = CreateInfoWindowRenderer();
             VolumeAnalysisRenderersSet.InitializeMainWindowRenderers();
 

@@ -495,7 +495,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
             catch (Exception e)
             {
-                Core.Instance.Loggers.Log(e, UiConstant.CannotLoadOverlayTryAgainLater, loggingLevel: LoggingLevel.Error);
+                Core.Instance.Loggers.Log(e, UiConstant.CannotLoadOverlayTryAgainLater, level: LoggingLevel.Error);
             }
             return overlay;
         }
@@ -604,7 +604,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 // We need to disable some overlays
                 IEnumerable<ChartOverlay> detachedOverlaysToDisable = Overlays
-                    .Where(static x => x is { ActiveOverlay: false, Allowed: true })
+                    .Where(x => x != ActiveOverlay && x is { Allowed: true })
                     .Reverse()
                     .Take(detachedOverlaysCount - overlayMaxLimit);
 

@@ -213,7 +213,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				settings.Add(CreateSavedCompareSymbolsSetting());
 				settings.Add(CreateOverlaySymbolsSetting());
 				// Only drawings available for all symbols and without a Source are saved here.
-				if (Drawings is DrawingsStorage drawings)
+				if (Drawings is CompositeToolsCache drawings)
 					settings.Add(drawings.SaveDrawings(Drawings.GetAll(null).Where(x => x.Availability is DrawingAvailability.ForAllSymbols && x.Source == null)));
 
 				settings.Add(new SettingItemGroup(ChartStrings.VolumeAnalysisSettingsKey(), VolumeAnalysisRenderersSet.Settings, 0) { VisibilityMode = VisibilityMode.Advanced });
@@ -382,7 +382,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				LoadAndParseOverlaySymbols(settingsList);
 				LoadHiddenIndicators(settingsList);
 
-				if (Drawings is DrawingsStorage chartDrawings)
+				if (Drawings is CompositeToolsCache chartDrawings)
 					chartDrawings.LoadDrawings(settingsList);
 
 				rendererLayoutSettings.Reinitialize();

@@ -218,26 +218,26 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     {
                         Text = StandardLocKeys.Apply,
                         Tag = item,
-                        Action = FavoritesApply
+                        Action = Load
                     });
                     fav.Items.Add(new NativeMenuItem()
                     {
                         Text = StandardLocKeys.AddTo,
                         Tag = item,
-                        Action = FavoritesAddTo
+                        Action = Apply
                     });
                     fav.Items.Add(new NativeMenuSeparator());
                     fav.Items.Add(new NativeMenuItem()
                     {
                         Text = StandardLocKeys.RemoveAll,
                         Tag = item,
-                        Action = FavoritesRemove
+                        Action = Delete
                     });
                     fav.Items.Add(new NativeMenuItem()
                     {
                         Text = StandardLocKeys.Rename,
                         Tag = item,
-                        Action = FavoritesRename
+                        Action = Rename
                     });
 
                     favourites.Add(fav);
@@ -249,7 +249,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             NativeMenuItem addFavItem = new NativeMenuItem()
             {
                 Text = loc._(StandardLocKeys.Add, null, StandardLocKeys.Group),
-                Action = FavouritesAddIndicators
+                Action = Save
             };
 
             var indicatorsItem = new NativeMenuItem

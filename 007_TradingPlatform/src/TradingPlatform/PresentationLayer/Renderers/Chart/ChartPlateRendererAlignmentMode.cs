@@ -6,6 +6,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum ChartPlateRendererAlignmentMode
     {
         Vertical,
-        Horizontal
+        Horizontal,
+        // the chart's initial value's name (the chart sets Vertical when it is built) (h/chartC)
+        Right = Vertical
     }
 }

@@ -598,7 +598,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 menu.Items.Add(new ResetAspectRatioChartCommand(Chart, Window).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close));
 
                 if (Chart.AllowLockAspecRatio)
-                    menu.Items.Add(new LockUnlockAspectRatioChartCommand(Chart, Window, !Chart.LockAspectRatio).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close));
+                    menu.Items.Add(new LockAspectRatioChartCommand(Chart, Window, !Chart.LockAspectRatio).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close));
 
                 var command1 = new FitIndicatorsChartCommand(this);
                 var command2 = new FitOrdersChartCommand(this);
@@ -689,7 +689,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 }
             }
 
-            if (!Visible || e.Button != TradingPlatform.BusinessLayer.Native.Enums.NativeMouseButtons.Left || Window.Collapsed)
+            if (!Visible || e.Button != TradingPlatform.BusinessLayer.Native.NativeMouseButtons.Left || Window.Collapsed)
                 return false;
 
             mousePosition = e.Location;

@@ -148,7 +148,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             base.ThemeChanged(applyToTable);
 
-            if (Plugins.Utils.ResetLayouts)
+            if (Utils.ResetLayouts)
             {
                 ScaleAxisColor = Application.Instance.Themes.SelectedTheme.MiddleBackColor;
                 ScaleBackColor = Application.Instance.Themes.SelectedTheme.SecondaryBackColor;

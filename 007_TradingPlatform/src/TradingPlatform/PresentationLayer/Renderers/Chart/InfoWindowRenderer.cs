@@ -554,7 +554,7 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 		if (!Chart.MouseIn && ChartCrossHairSynchronizer.Instance.IsAppliedToChart(Chart, out bool isItOnCurrentChart, out bool isItUnderMouse) && isItOnCurrentChart)
 			barIndex = chartWindow.PointsConverter.GetBarIndex(ChartCrossHairSynchronizer.Instance.Time);
 
-		return barIndex;
+		return (int)barIndex;
 	}
 
 	/// <summary>

@@ -112,8 +112,8 @@ public class LineDataCacheTool : DataCacheTool, ILineDrawing, IRotationStepDrawi
 
             var itemsPositions = new List<SelectItem>
             {
-                new SelectItem(loc._(StringResources.Left), (int)DrawingBilletPosition.Left),
-                new SelectItem(loc._(StringResources.Right), (int)DrawingBilletPosition.Right),
+                new SelectItem(loc._(StringResources.Left), (int)DrawingBilletPosition.FixedLeft),
+                new SelectItem(loc._(StringResources.Right), (int)DrawingBilletPosition.FixedRight),
                 new SelectItem(loc._(StringResources.FloatingLeft), (int)DrawingBilletPosition.FloatingLeft),
                 new SelectItem(loc._(StringResources.FloatingRight), (int)DrawingBilletPosition.FloatingRight)
             };
@@ -173,7 +173,7 @@ public class LineDataCacheTool : DataCacheTool, ILineDrawing, IRotationStepDrawi
 
             // One pair item carries two colours: Color1 is the text colour and Color2 the billet
             // background, split apart again in the setter.
-            settings.Add(new SettingItemPairColor(nameof(FontColor), new(FontColor, BilletColor, [loc._(StringResources.Text), loc._(StringResources.Background)]), 32)
+            settings.Add(new SettingItemPairColor(nameof(FontColor), new(FontColor, BilletColor, loc._(StringResources.Text), loc._(StringResources.Background)), 32)
             {
                 Text = loc._(StringResources.FontAndBackground),
                 SeparatorGroup = label,
