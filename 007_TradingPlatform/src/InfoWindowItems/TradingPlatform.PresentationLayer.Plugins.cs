@@ -572,7 +572,7 @@ namespace InfoWindowItems
                 return base.GetFormattedValue(data);
             }
             // Formatted with zero decimals. Abbreviation follows the data window's setting.
-            return TradingPlatform.BusinessLayer.DoubleExtensions.Format(base.Series.GetValue(data.BarIndex, 13), 0, data.IsAbbreviate);
+            return TradingPlatform.BusinessLayer.Utils.DoubleExtensions.Format(base.Series.GetValue(data.BarIndex, 13), 0, data.IsAbbreviate);
         }
     }
 
@@ -730,7 +730,7 @@ namespace InfoWindowItems
             // The lookup is keyed by the bar's open time, not its index. When the renderer reports
             // no value, the row falls back to the base placeholder instead of formatting a default
             // zero.
-            if (!this.vwapRenderer.낿(new DateTime(value), out param))
+            if (!this.vwapRenderer.GetVwap(new DateTime(value), out param))
             {
                 return base.GetFormattedValue(data);
             }

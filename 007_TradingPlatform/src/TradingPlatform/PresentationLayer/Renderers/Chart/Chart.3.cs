@@ -340,7 +340,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     foreach (ChartOverlay overl in Overlays)
                         overl.MainPriceRenderer.InvalidState = true;
 
-                    LoadOverlayHistoricalData(cashItem.historicalData, requestParameters);
+                    LoadOverlayHistoricalData(requestParameters.ForceReload);
 
                     if (NewToolStrategy != null && NewToolStrategy.CurrentTool != null)
                         NewToolStrategy.Reset(NewToolStrategy.CurrentTool.Type);

@@ -406,7 +406,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // At or over the limit, disallows the most recently listed visible indicators
                 // first; e.g. limit 2 with 4 installed disallows the last 2. Exactly at the limit
                 // this takes none.
-                foreach (var indRend in IndicatorRenderers.Where(x => x.Indicator.Visible).Reverse().Take(installedIndicatorsCount - indicatorsCountAllowed))
+                foreach (var indRend in IndicatorRenderers.Where(x => x.Visible).Reverse().Take(installedIndicatorsCount - indicatorsCountAllowed))
                 {
                     indRend.Allowed = false;
                 }

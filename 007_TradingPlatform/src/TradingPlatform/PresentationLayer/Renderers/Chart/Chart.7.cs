@@ -643,7 +643,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
             {
                 return;
             }
-            if (ensureVisibleType == EnsureVisibleType.CenterOnChart)
+            if (ensureVisibleType == EnsureVisibleType.Middle)
             {
                 // i1 is the right edge, so adding half a screen centres the bar; adding 20% of a
                 // screen places it that far from the left edge.

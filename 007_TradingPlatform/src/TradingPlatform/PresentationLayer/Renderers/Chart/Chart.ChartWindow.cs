@@ -181,7 +181,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             (this.mainPriceRenderer?.Series as ChartCashItemSeries)?.DisableCashItemEvents();
 
-            var qrp = this.Model.GetRequestParameters();
+            var qrp = this.Model.CreateHistoryRequestParameters();
 
             qrp.ForceReload = reload;
             qrp.CancellationToken = cancellationToken;

@@ -516,7 +516,7 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 		// Items are updated before the index is validated. An item can therefore receive a bar
 		// index outside the series, and each item's Update has to cope with that.
 		foreach (var item in items)
-			item.Update(infoWindowData);
+			item.UpdateValue(infoWindowData);
 
 		return ValidateDataBarIndex(infoWindowData.BarIndex, cashItemSeries.Count);
 	}
