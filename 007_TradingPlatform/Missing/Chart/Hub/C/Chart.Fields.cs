@@ -33,6 +33,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private DrawingAvailability 낒냠냂 { get => _drawingAvailability; set => _drawingAvailability = value; }
         private IChartDrawingsCollection 낒냱낝 => customToolsCache;
         private AlertsToolsCache 낒냱낹 => alertsToolsCache;
+        // Reinitialized after the saved drawings are loaded: the alert lines among them are picked up again.
+        private AlertsToolsCache rendererLayoutSettings => alertsToolsCache;
         private EventHandler<ChartEventArgs> 낒냱냏 => _accountChanged;
         private EventHandler<ChartEventArgs> settingsChanged => _settingsChanged;
         private Action 낒냱냫 => _indicatorsOverlaysChanged;

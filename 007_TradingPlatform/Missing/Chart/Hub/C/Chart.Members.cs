@@ -42,6 +42,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             DrawTradingTooltips(gr);
         }
 
+        // A history (re)load has finished: the cluster chart rebuilds its data sources on its next draw.
+        private void CallOnHistoryLoaded(bool forceReload) => VolumeAnalysisRenderersSet?.ClusterChartRenderer?.OnHistoryLoaded();
+
         // The indicators a settings list holds, each with its renderer's parameters.
         private IEnumerable<IndicatorRestoreItem> 냶(SettingsHolder settings) =>
             RestoreIndicatorsSettings(settings).Select(x => new IndicatorRestoreItem { Indicator = x.Item1, IndicatorRendererParameters = x.Item2 });

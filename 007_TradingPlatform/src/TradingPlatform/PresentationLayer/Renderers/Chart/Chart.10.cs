@@ -81,7 +81,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         && this.lastMouseMoveArgs != null
                         && this.MainWindow.ClientRectangle.Contains(this.lastMouseMoveArgs.Location))
                     {
-                        centerPrice = this.MainWindow.CoordinatesConverter.GetPrice(this.lastMouseMoveArgs.Y);
+                        centerPrice = this.MainWindow.PointsConverter.GetDataY(this.lastMouseMoveArgs.Y);
                     }
 
                     double minFloatY_v2 = this.MainWindow.FmaxFloatY - (this.MainWindow.ClientRectangle.Height / desiredByX);

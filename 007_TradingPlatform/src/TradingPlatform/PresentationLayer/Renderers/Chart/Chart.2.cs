@@ -781,7 +781,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 if (series != null && Model.Symbol != null && Model.Symbol.State != BusinessObjectState.Fake)
                 {
-                    CheckAndInvalidateData();
+                    CheckAndSetStickiness();
 
                     // Every extra pane takes the main pane's last visible bar and horizontal scale
                     // so all panes scroll together; index 0 is the main pane.

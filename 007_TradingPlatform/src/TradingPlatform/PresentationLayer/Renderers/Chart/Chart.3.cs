@@ -197,7 +197,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             (Drawings as IDisposable)?.Dispose();
 
             if (Model != null)
-                OnInstrumentUnsubscribed(Model.Symbol);
+                UnsubscribeSymbol(Model.Symbol);
 
             VolumeAnalysisRenderersSet.ClusterVisibleChanged -= CorrectBarsWidthForClusterHistogram;
             VolumeAnalysisRenderersSet.Dispose();
@@ -351,7 +351,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // Windows with manual or keep-in-view scaling are refitted to the new data
                     // without sticking to the end.
                     if (w is { ScaleBehavior: ChartWindowScaleBehavior.Manual or ChartWindowScaleBehavior.KeepInView })
-                        MainWindow.AutoFit(stickToEnd: false);
+                        MainWindow.AutoFit(reset: false);
 
                     CheckAndSetDisconnectionIndex();
 
@@ -365,7 +365,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                     if (PowerTradesRenderer.Visible)
                     {
-                        PowerTradesRenderer.UpdateShapshot(requestParameters.ForceReload);
+                        PowerTradesRenderer.ReCalculate();
                         CallOnPowerTradesVisibilityChanged(PowerTradesSettingsManager.ViewMode != PowerTradesViewMode.None, true);
                     }
                 }

@@ -481,7 +481,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 Tag = StandardLocKeys.CrosshairSynchronization,
                 Items = new List<NativeMenuItem>
                 {
-                    new CrosshairSynhronizationTypeChartCommand(this).ToNativeMenuItem(this.CommandProcessor,NativeMenuClickType.Close),
+                    new CrosshairSynhronizationTypeChartCommand(this, null).ToNativeMenuItem(this.CommandProcessor,NativeMenuClickType.Close),
                     new CrosshairSynhronizationTypeChartCommand(this,ChartCrossHairRendererSynhronizationType.CurrentChart).ToNativeMenuItem(this.CommandProcessor,NativeMenuClickType.Close),
                     new CrosshairSynhronizationTypeChartCommand(this,ChartCrossHairRendererSynhronizationType.AllChartWithSameSymbol).ToNativeMenuItem(this.CommandProcessor,NativeMenuClickType.Close),
                     new CrosshairSynhronizationTypeChartCommand(this,ChartCrossHairRendererSynhronizationType.AllChartWithSameSymbolScroll).ToNativeMenuItem(this.CommandProcessor,NativeMenuClickType.Close),

@@ -997,7 +997,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // With a relative scale based on the first bar, the width only grows while the same
             // instrument is shown. This keeps the axis from shrinking and growing back while
             // scrolling, and it starts again when the instrument name changes.
-            if (seriesDataType == ChartCashItemSeriesDataType.Relative && settings != null && settings.BasisType == ChartCashItemSeriesSettings.ChartRelativeBasisTypes.FIRST)
+            if (seriesDataType == ChartCashItemSeriesDataType.Relative && settings != null && settings.BasisType == ChartCashItemSeriesDataTypeBasisType.BeginOfScreen)
             {
                 if (instrument != null && lastInstrumentName != instrument.Name)
                     cachedWidth = 0;
