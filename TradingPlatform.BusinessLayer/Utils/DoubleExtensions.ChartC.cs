@@ -6,9 +6,10 @@ namespace TradingPlatform.BusinessLayer.Utils
     {
         /// <summary>
         /// The value with the given decimals; abbreviated, large values are shown in thousands (K), millions (M) or
-        /// billions (B) with up to two decimals (1 234 567 → "1.23M"). The chart's info window counts.
+        /// billions (B) with up to two decimals (1 234 567 → "1.23M"). The chart's info window counts (called by class
+        /// name, not as an extension: DoubleFormatExtensions.Format(this double, int, bool) is the extension form).
         /// </summary>
-        public static string Format(this double value, int digits, bool abbreviate)
+        public static string Format(double value, int digits, bool abbreviate)
         {
             if (double.IsNaN(value))
                 return string.Empty;
