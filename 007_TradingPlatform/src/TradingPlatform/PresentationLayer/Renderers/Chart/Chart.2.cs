@@ -297,7 +297,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             MainWindow.Renderers.Add(EvnorixChartTradingToolsRenderer);
             MainWindow.Renderers.Add(ToolsRenderer);
 
-            InitializePointsConverterForWindow(MainWindow);
+            InitializePointsConverterForWindow(MainWindow, MainCashItemSeries);
 
             priceScaleRenderer.Window = MainWindow;
             leftPriceScaleRenderer.Window = MainWindow;

@@ -782,7 +782,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// </summary>
         private void StartNextStepLoading()
         {
-            Interval<DateTime> interval = intervalGenerator.MoveNext();
+            intervalGenerator.MoveNext(); Interval<DateTime> interval = intervalGenerator.Current;
             nextStep = new StepInfo { Interval = interval };
             // nextStep.VolumeInfoTask stays null until this task runs. Until then IsLoading
             // reports loading for it.
