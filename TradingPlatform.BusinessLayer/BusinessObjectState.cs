@@ -14,4 +14,7 @@ public enum BusinessObjectState
     Active = Real,
     // a symbol whose trading is off (the option positions panel disables adding its underlier)
     TradingDisabled = 100,
+    // the chart's names (h/chartC): a symbol complete with its own data; a removed object
+    Complete = 5,
+    Removed = Deleted,
 }

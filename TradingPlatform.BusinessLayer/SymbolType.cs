@@ -56,4 +56,6 @@ public enum SymbolType
     Bundle,
     /// <summary>The symbols a symbol map can be made for (the symbols mapping panel's lookup filter).</summary>
     Mapping,
+    // the chart's name (h/chartC): an option calendar spread strategy
+    OptionCalendarSpreadStrategy = 140,
 }

@@ -49,4 +49,6 @@ public enum VisibilityMode
     // the volume-analysis files' names (h/chartA): kept in settings, not shown; a group shown without a visual group of its own
     Collapsed = HiddenInGUI,
     OnlyShow = VisibleInOnlyEditMode + 10,
+    // the chart's per-window settings groups: kept in settings, their items not shown (h/chartC)
+    HiddenChildNodes = HiddenInGUI,
 }

@@ -81,7 +81,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         && this.lastMouseMoveArgs != null
                         && this.MainWindow.ClientRectangle.Contains(this.lastMouseMoveArgs.Location))
                     {
-                        centerPrice = this.MainWindow.CoordinatesConverter.GetPrice(this.lastMouseMoveArgs.Y);
+                        centerPrice = this.MainWindow.PointsConverter.GetDataY(this.lastMouseMoveArgs.Y);
                     }
 
                     double minFloatY_v2 = this.MainWindow.FmaxFloatY - (this.MainWindow.ClientRectangle.Height / desiredByX);
@@ -300,7 +300,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.RemoveAllIndicators(true);
 
             // Restore indicators, signals and tools
-            this.RestoreSettings(sh);
+            this.AddIndicatorsFromSettings(sh);
         }
 
         private void SaveTemplate(IList<SettingItem> settings)
@@ -314,7 +314,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;
 
             // Restore indicators, signals and tools only
-            this.RestoreSettings(sh);
+            this.AddIndicatorsFromSettings(sh);
         }
 
         private sealed class IndicatorRestoreItem

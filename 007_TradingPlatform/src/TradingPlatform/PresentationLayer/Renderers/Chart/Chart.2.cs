@@ -67,16 +67,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             ChartID = BitConverter.ToInt64(Guid.NewGuid().ToByteArray());
             cashItem = CashItemFactory();
             GetOrderParametersObject = getOrderParametersObject;
-            this.formattedValueProvider = formattedValueProvider;
+            this._formattedValueProvider = formattedValueProvider;
 
-            undoRedo = new ChartUndoRedo
+            _commandProcessor = new Commands.ChartCommandProcessor
             {
                 IsUndoRedoAllowed = false
             };
 
             alertsToolsCache = new AlertsToolsCache(this);
             dataCacheToolsManagers = new DataCacheToolsManagers(this);
-            NewToolStrategy = new ChartNewToolStrategy(NewTool, this);
+            NewToolStrategy = new DrawingToolStrategy(NewTool, this);
             PowerTradesSettingsManager = new PowerTradesSettingsManager(this);
 
             priceScaleRendererSettings = new ChartPriceScaleRendererSettings();
@@ -133,7 +133,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // unsubscribed.
             Core.Instance.Indicators.ScriptUpdated += onIndicatorUpdated;
             ChartCrossHairSynchronizer.Instance.Updated += onCrosshairUpdated;
-            Core.Instance.Licences.LicenceRulesUpdated += OnLicenceRulesUpdate;
+            Core.Instance.Licences.LicenceRulesUpdated += AllLicenceRule_Updated;
         }
 
         private void OnLicenceRulesUpdate()
@@ -297,7 +297,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             MainWindow.Renderers.Add(EvnorixChartTradingToolsRenderer);
             MainWindow.Renderers.Add(ToolsRenderer);
 
-            InitializePointsConverterForWindow(MainWindow);
+            InitializePointsConverterForWindow(MainWindow, MainCashItemSeries);
 
             priceScaleRenderer.Window = MainWindow;
             leftPriceScaleRenderer.Window = MainWindow;
@@ -322,7 +322,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             MainWindow.IsMainWindow = true;
             windowsContainer.Windows.Add(MainWindow);
             VolumeAnalysisRenderersSet = new VolumeAnalysisRenderersSet(this);
-            VolumeAnalysisRenderersSet.ClusterVisibleChanged += OnTotalVisibilityChanged;
+            VolumeAnalysisRenderersSet.ClusterVisibleChanged += CorrectBarsWidthForClusterHistogram;
             InfoWindowRenderer = CreateInfoWindowRenderer();
             VolumeAnalysisRenderersSet.InitializeMainWindowRenderers();
 
@@ -781,7 +781,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 if (series != null && Model.Symbol != null && Model.Symbol.State != BusinessObjectState.Fake)
                 {
-                    CheckAndInvalidateData();
+                    CheckAndSetStickiness();
 
                     // Every extra pane takes the main pane's last visible bar and horizontal scale
                     // so all panes scroll together; index 0 is the main pane.
@@ -800,7 +800,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // the first visible, separate-scale overlay that matches the condition below.
                     if (ActiveOverlay == null || !ActiveOverlay.SeparateScale)
                     {
-                        ActiveOverlay = Overlays.FirstOrDefault(x => x.SeparateScale && !x.Hidden && x.Window != null && x.Series.Symbol != null && x.Series.Symbol.State == BusinessObjectState.Fake);
+                        ActiveOverlay = Overlays.FirstOrDefault(x => x.SeparateScale && x.MainPriceRenderer.Visible && x.Window != null && x.Symbol != null && x.Symbol.State == BusinessObjectState.Fake);
                     }
                     if (ActiveOverlay != null)
                     {

@@ -39,7 +39,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 					new SettingItemInteger(ChartStrings.MarginTopKey(), MainWindow.MarginTop, 0){ Text = loc._(ChartStrings.MarginTopText(), default, ChartStrings.LocalizationContext()), SeparatorGroup = separatorGroupAlignment, SortIndex = 21, Minimum = 0, Maximum = 25, Increment = 1, Dimension = ChartStrings.MarginDimension()},
 					new SettingItemInteger(ChartStrings.MarginBottomKey(), MainWindow.MarginBottom, 0){ Text = loc._(ChartStrings.MarginBottomText(), default, ChartStrings.LocalizationContext()),SeparatorGroup = separatorGroupAlignment, SortIndex = 22, Minimum = 0, Maximum = 25, Increment = 1, Dimension = ChartStrings.MarginDimension()},
 					new SettingItemSelectorLocalized(ChartStrings.MarginRightMeasurementKey(), (int)MarginRightMeasurement, barColorsItems, 0) { Text = loc._(ChartStrings.MarginRightMeasurementText(), default, ChartStrings.LocalizationContext()), SeparatorGroup = separatorGroupAlignment, SortIndex = 22},
-					new SettingItemInteger(ChartStrings.MarginRightKey(), MarginRight, 0) { Text = loc._(ChartStrings.MarginRightText(), default, ChartStrings.LocalizationContext()), SeparatorGroup = separatorGroupAlignment, SortIndex = 23, Relation = new MarginRightRelation(ChartStrings.MarginRightMeasurementKey(), barColorsItems) },
+					new SettingItemInteger(ChartStrings.MarginRightKey(), MarginRight, 0) { Text = loc._(ChartStrings.MarginRightText(), default, ChartStrings.LocalizationContext()), SeparatorGroup = separatorGroupAlignment, SortIndex = 23, Relation = new RolloverOptionModeRelation(ChartStrings.MarginRightMeasurementKey(), barColorsItems) },
 					new SettingItemSelectorLocalized(ChartStrings.DefaultDrawingAvailabilityKey(), drawingAvailabilityItems.GetItemByValue((int)DefaultDrawingAvailability), drawingAvailabilityItems, 0) { Text = loc._(ChartStrings.DefaultDrawingAvailabilityText(), default, ChartStrings.LocalizationContext()), SortIndex = 36 },
 					new SettingItemDouble(ChartStrings.XScaleKey(), MainWindow.XScale, 0) { VisibilityMode = VisibilityMode.Advanced }
 				};
@@ -213,7 +213,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				settings.Add(CreateSavedCompareSymbolsSetting());
 				settings.Add(CreateOverlaySymbolsSetting());
 				// Only drawings available for all symbols and without a Source are saved here.
-				if (Drawings is DrawingsStorage drawings)
+				if (Drawings is CompositeToolsCache drawings)
 					settings.Add(drawings.SaveDrawings(Drawings.GetAll(null).Where(x => x.Availability is DrawingAvailability.ForAllSymbols && x.Source == null)));
 
 				settings.Add(new SettingItemGroup(ChartStrings.VolumeAnalysisSettingsKey(), VolumeAnalysisRenderersSet.Settings, 0) { VisibilityMode = VisibilityMode.Advanced });
@@ -382,7 +382,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				LoadAndParseOverlaySymbols(settingsList);
 				LoadHiddenIndicators(settingsList);
 
-				if (Drawings is DrawingsStorage chartDrawings)
+				if (Drawings is CompositeToolsCache chartDrawings)
 					chartDrawings.LoadDrawings(settingsList);
 
 				rendererLayoutSettings.Reinitialize();

@@ -85,7 +85,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
                     // past the end still gets a home.
                     while (indicatorRenderer.WindowsNumber >= windowsContainer.Windows.Count)
                     {
-                        AddNewWindow();
+                        AddChartWindow();
                     }
                     windowsContainer.Windows[indicatorRenderer.WindowsNumber].IndicatorStorageRenderer.Indicators.Add(indicatorRenderer);
                 }
@@ -106,7 +106,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
         }
         for (int w = 0; w < pw.Count; w++)
         {
-            RemoveWindow(pw[w]);
+            RemoveChartWindow(pw[w]);
         }
         // After removals the windows shift down, so each renderer's WindowsNumber is rewritten to
         // its window's new index.
@@ -431,7 +431,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
         get
         {
             int result;
-            if (MarginRightMeasurement == ChartMarginMeasurement.Percents)
+            if (MarginRightMeasurement == ChartMarginMeasurement.Percentage)
             {
                 // Percent margin is converted to whole bars and rounded up. Example: width 800,
                 // XScale 8, MarginRight 10 gives ceil(100 * 10 / 100) = 10 bars. Below 30 pixels
@@ -481,7 +481,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
         // The double target is truncated toward zero here, so callers that want rounding round
         // before calling.
         mainWindow.i1 = (int)newI1;
-        OnVisibleRangeChanged();
+        CallOnRangeChanged();
         return true;
     }
 
@@ -643,7 +643,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
             {
                 return;
             }
-            if (ensureVisibleType == EnsureVisibleType.CenterOnChart)
+            if (ensureVisibleType == EnsureVisibleType.Middle)
             {
                 // i1 is the right edge, so adding half a screen centres the bar; adding 20% of a
                 // screen places it that far from the left edge.

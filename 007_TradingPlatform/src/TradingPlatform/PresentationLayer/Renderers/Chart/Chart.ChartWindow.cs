@@ -181,7 +181,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             (this.mainPriceRenderer?.Series as ChartCashItemSeries)?.DisableCashItemEvents();
 
-            var qrp = this.Model.GetRequestParameters();
+            var qrp = this.Model.CreateHistoryRequestParameters();
 
             qrp.ForceReload = reload;
             qrp.CancellationToken = cancellationToken;
@@ -367,7 +367,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // The first non-null tooltip wins.
             foreach (ChartBaseRenderer renderer in this.낒냱냌)
             {
-                tooltip = renderer.GetTooltip(e);
+                tooltip = renderer.GetToolTip(e);
                 if (tooltip != null)
                     break;
             }
