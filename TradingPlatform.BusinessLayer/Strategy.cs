@@ -25,7 +25,7 @@ public abstract partial class Strategy
     }
 
     /// <summary>The strategy's settings. Setting a list applies each item's value to the setting of the same name.</summary>
-    public virtual IList<SettingItem> Settings
+    public override IList<SettingItem> Settings
     {
         get => this.settings;
         set
@@ -41,6 +41,7 @@ public abstract partial class Strategy
                 else if (own == null)
                     this.settings.Add(item);
             }
+            this.SettingsChanged?.Invoke(this);
         }
     }
 
@@ -117,6 +118,7 @@ public abstract partial class Strategy
                 _ => LoggingLevel.Info
             }
         };
+        this.KeepLog(loggerEvent);
         this.NewLog?.Invoke(this, new StrategyEventArgs(this.State, loggerEvent));
     }
 

@@ -67,7 +67,7 @@ public class ABCPaternToolView : ToolView
         for (var index = 0; index < this.dataCacheTool.PointLevel - 1; ++index)
         {
             var nextIndex = index + 1 < this.dataCacheTool.PointLevel ? index + 1 : 0;
-            DrawingLine.DrawLine(gr, this.dataCacheTool.Pen, this.screenPoints1[index], this.screenPoints1[nextIndex], ww.ClientRectangle);
+            DrawingHelper.DrawLine(gr, this.dataCacheTool.Pen, this.screenPoints1[index], this.screenPoints1[nextIndex], ww.ClientRectangle);
         }
     }
 

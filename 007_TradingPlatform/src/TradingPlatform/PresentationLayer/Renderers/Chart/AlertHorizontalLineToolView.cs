@@ -84,7 +84,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         this._switchEnabledRectangle.Y = this.screenPoints[0][1] - 20;
         this._switchEnabledRectangle.X = this.billetRects[0].Right + 3;
 
-        GraphicUtils.DrawRectangle(gr,
+        DrawingHelper.DrawRectangle(gr,
             this._switchEnabledRectangle,
             5,
             null,

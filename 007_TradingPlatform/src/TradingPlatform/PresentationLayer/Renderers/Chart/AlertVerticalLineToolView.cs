@@ -114,7 +114,7 @@ public class AlertVerticalLineToolView : VerticalLineToolView
             }
         }
 
-        GraphicUtils.DrawRectangle(gr,
+        DrawingHelper.DrawRectangle(gr,
             this._switchEnabledRectangle,
             5,
             null,

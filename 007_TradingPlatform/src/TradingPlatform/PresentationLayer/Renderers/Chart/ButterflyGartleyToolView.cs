@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
+using Strings = TradingPlatform.PresentationLayer.Plugins.Strings;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -38,11 +39,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // The first triangle uses points 0-2 and is drawn as soon as any point exists,
                 // even before the later points are placed.
                 Point[] overridePoints = screenPointsParsed.Take(3).ToArray();
-                if (dataTool.fill) TradingPlatform.PresentationLayer.Utility.DrawingUtils.FillPolygon(gr, dataTool.FillBrush, overridePoints, ww.ClientRectangle);
-                TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawPolygon(gr, dataTool.Pen, overridePoints, ww.ClientRectangle);
+                if (dataTool.fill) DrawingHelper.FillPolygon(gr, dataTool.FillBrush, overridePoints, ww.ClientRectangle);
+                DrawingHelper.DrawPolygon(gr, dataTool.Pen, overridePoints, ww.ClientRectangle);
                 // Points 1 and 3 are joined with a solid line in addition to the dashed ratio line
                 // drawn between them below.
-                TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawLine(gr, dataCacheTool.Pen, screenPointsParsed[1], screenPointsParsed[3], ww.ClientRectangle);
+                DrawingHelper.DrawLine(gr, dataCacheTool.Pen, screenPointsParsed[1], screenPointsParsed[3], ww.ClientRectangle);
                 //xb
                 if (dataCacheTool.PointsInitialized > 1)
                     DrawDashedLine(gr, screenPointsParsed[0], screenPointsParsed[2], 1);
@@ -53,9 +54,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // The second triangle needs point 4, so it is drawn only once at least four
                     // points are initialized.
                     overridePoints = new[] { screenPointsParsed[2], screenPointsParsed[3], screenPointsParsed[4] };
-                    if (dataTool.fill) TradingPlatform.PresentationLayer.Utility.DrawingUtils.FillPolygon(gr, dataTool.FillBrush, overridePoints, ww.ClientRectangle);
-                    TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawPolygon(gr, dataTool.Pen, overridePoints, ww.ClientRectangle);
-                    TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawLine(gr, dataCacheTool.Pen, screenPointsParsed[0], screenPointsParsed[4], ww.ClientRectangle);
+                    if (dataTool.fill) DrawingHelper.FillPolygon(gr, dataTool.FillBrush, overridePoints, ww.ClientRectangle);
+                    DrawingHelper.DrawPolygon(gr, dataTool.Pen, overridePoints, ww.ClientRectangle);
+                    DrawingHelper.DrawLine(gr, dataCacheTool.Pen, screenPointsParsed[0], screenPointsParsed[4], ww.ClientRectangle);
                     DrawDashedLine(gr, screenPointsParsed[2], screenPointsParsed[4], 3);
                     DrawDashedLine(gr, screenPointsParsed[0], screenPointsParsed[4], 4);
                 }
@@ -137,7 +138,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // Because i is always less than PointLevel - 1, j is always i + 1; the fallback to
                 // 0 never occurs here.
                 int j = (i + 1) < dataCacheTool.PointLevel ? (i + 1) : 0;
-                TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawLine(gr, dataCacheTool.Pen, screenPointsParsed[i], screenPointsParsed[j], ww.ClientRectangle);
+                DrawingHelper.DrawLine(gr, dataCacheTool.Pen, screenPointsParsed[i], screenPointsParsed[j], ww.ClientRectangle);
             }
         }
     }

@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using Strings = TradingPlatform.PresentationLayer.Plugins.Strings;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -63,14 +64,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // draw a curve.
             if (points.Length > 2 && !(lastCurvePoints[0].X >= MAX_COORDINATE || lastCurvePoints[0].Y >= MAX_COORDINATE || lastCurvePoints[0].X <= -MAX_COORDINATE || lastCurvePoints[0].Y <= -MAX_COORDINATE))
             {
-                TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawCurve(gr, dataCacheTool.Pen, points, ww.ClientRectangle);
+                DrawingHelper.DrawCurve(gr, dataCacheTool.Pen, points, ww.ClientRectangle);
                 FillableDataCacheTool fDCt = dataCacheTool as FillableDataCacheTool;
                 if (fDCt.fill)
-                    TradingPlatform.PresentationLayer.Utility.DrawingUtils.FillPolygon(gr, fDCt.FillBrush, points, ww.ClientRectangle);
+                    DrawingHelper.FillPolygon(gr, fDCt.FillBrush, points, ww.ClientRectangle);
             }
 
             if (highlight)
-                TradingPlatform.PresentationLayer.Utility.DrawingUtils.DrawCurve(gr, dataCacheTool.PenHalo, points, ww.ClientRectangle);
+                DrawingHelper.DrawCurve(gr, dataCacheTool.PenHalo, points, ww.ClientRectangle);
         }
 
         internal override void UpdateAdditionalPoints(ChartWindow window, int x, ChartCashItemSeries cashItemSeries = null)

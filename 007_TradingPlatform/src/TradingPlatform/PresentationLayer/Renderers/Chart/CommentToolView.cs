@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using Strings = TradingPlatform.PresentationLayer.Plugins.Strings;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -1,6 +1,7 @@
 using System;
 using System.Drawing;
 using TradingPlatform.BusinessLayer;
+using Strings = TradingPlatform.PresentationLayer.Plugins.Strings;
 using TradingPlatform.PresentationLayer.Utility;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

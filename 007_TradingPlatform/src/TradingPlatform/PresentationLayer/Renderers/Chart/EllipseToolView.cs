@@ -75,12 +75,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                             // so huge values are not passed to GDI+.
                             if (!(lastCurvePoints[0].X >= 999999999.9999999) && !(lastCurvePoints[0].Y >= 999999999.9999999) && !(lastCurvePoints[0].X <= -999999999.9999999) && !(lastCurvePoints[0].Y <= -999999999.9999999))
                             {
-                                DrawingHelpers.DrawingUtils.DrawLines(gr, pen, previewScreenPoints.ToArray(), ww.Rectangle);
+                                DrawingHelper.DrawLines(gr, pen, previewScreenPoints.ToArray(), ww.Rectangle);
 
                                 if (dataCacheTool is FillableDataCacheTool fillableTool && fillableTool.fill)
                                 {
                                     Brush fillBrush = fillableTool.FillBrush;
-                                    DrawingHelpers.DrawingUtils.FillPolygon(gr, fillBrush, previewScreenPoints.ToArray(), ww.Rectangle);
+                                    DrawingHelper.FillPolygon(gr, fillBrush, previewScreenPoints.ToArray(), ww.Rectangle);
                                 }
                             }
                         }
@@ -94,11 +94,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     if (!(lastCurvePoints[0].X >= 999999999.9999999) && !(lastCurvePoints[0].Y >= 999999999.9999999) && !(lastCurvePoints[0].X <= -999999999.9999999) && !(lastCurvePoints[0].Y <= -999999999.9999999))
                     {
-                        DrawingHelpers.DrawingUtils.DrawCurve(gr, dataCacheTool.Pen, curve, ww.Rectangle);
+                        DrawingHelper.DrawCurve(gr, dataCacheTool.Pen, curve, ww.Rectangle);
                         FillableDataCacheTool fillable = (FillableDataCacheTool) dataCacheTool;
                         if (fillable.fill)
                         {
-                            DrawingHelpers.DrawingUtils.FillClosedCurve(gr, fillable.FillBrush, curve, ww.Rectangle);
+                            DrawingHelper.FillClosedCurve(gr, fillable.FillBrush, curve, ww.Rectangle);
                         }
                     }
                 }
@@ -301,7 +301,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (AllowSelection())
             {
                 PointF[] p = lastCurvePoints.ToArray();
-                DrawingHelpers.DrawingUtils.DrawCurve(gr, dataCacheTool.PenHalo, p, ww.Rectangle);
+                DrawingHelper.DrawCurve(gr, dataCacheTool.PenHalo, p, ww.Rectangle);
             }
         }
     }

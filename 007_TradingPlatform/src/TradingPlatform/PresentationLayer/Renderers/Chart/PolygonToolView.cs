@@ -68,9 +68,9 @@ public class PolygonToolView : ToolView
 			// Fill is drawn before the outline so the border stays visible over it.
 			if ((dataCacheTool as FillableDataCacheTool).fill)
 			{
-				Plugin.FillPolygon(gr, (dataCacheTool as FillableDataCacheTool).FillBrush, _points, ww.ClientRectangle);
+				DrawingHelper.FillPolygon(gr, (dataCacheTool as FillableDataCacheTool).FillBrush, _points, ww.ClientRectangle);
 			}
-			Plugin.DrawPolygon(gr, dataCacheTool.Pen, _points, ww.ClientRectangle);
+			DrawingHelper.DrawPolygon(gr, dataCacheTool.Pen, _points, ww.ClientRectangle);
 			base.Draw(gr, ww, param);
 		}
 		catch (Exception)
@@ -87,7 +87,7 @@ public class PolygonToolView : ToolView
 			{
 				// Reuses the points from the last Draw, so the highlight matches the outline drawn
 				// on screen.
-				Plugin.DrawPolygon(gr, dataCacheTool.PenHighlight, _points, ww.ClientRectangle);
+				DrawingHelper.DrawPolygon(gr, dataCacheTool.PenHighlight, _points, ww.ClientRectangle);
 			}
 			base.DrawSelection(gr, ww, param);
 		}

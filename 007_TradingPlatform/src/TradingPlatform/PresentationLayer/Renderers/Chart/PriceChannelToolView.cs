@@ -119,7 +119,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			                {
 								// The inner corners are whichever channel and trend points lie
 								// further left, so the fill stays joined to the segment polygon.
-								GraphicsHelper.FillPolygon(gr, brush, new[] { channelStart.X < channelEnd.X ? channelStart : channelEnd, lineStart.X < lineEnd.X ? lineStart : lineEnd, p, p4 }, rect);
+								DrawingHelper.FillPolygon(gr, brush, new[] { channelStart.X < channelEnd.X ? channelStart : channelEnd, lineStart.X < lineEnd.X ? lineStart : lineEnd, p, p4 }, rect);
 			                }
 			            }
 			            // This mirrors the left-ray case toward the right edge and uses the
@@ -133,7 +133,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 			                if (state1 == 1 && state2 == 1)
 			                {
-								GraphicsHelper.FillPolygon(gr, brush, new[] { channelStart.X > channelEnd.X ? channelStart : channelEnd, lineStart.X > lineEnd.X ? lineStart : lineEnd, p, p4 }, rect);
+								DrawingHelper.FillPolygon(gr, brush, new[] { channelStart.X > channelEnd.X ? channelStart : channelEnd, lineStart.X > lineEnd.X ? lineStart : lineEnd, p, p4 }, rect);
 			                }
 			            }
 			        }

@@ -114,12 +114,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // labels.
             if (ToolState.IsHidden) return;
 
-            GraphicsHelper.FillPolygon(gr, priceTargetsDataCacheTool.UpAreaBrush, ConvertToPoints(priceTargetsView.UpArea.TargetRectangle), priceTargetsView.UpArea.TargetRectangle);
-            GraphicsHelper.FillPolygon(gr, priceTargetsDataCacheTool.DownAreaBrush, ConvertToPoints(priceTargetsView.DownArea.TargetRectangle), priceTargetsView.DownArea.TargetRectangle);
+            DrawingHelper.FillPolygon(gr, priceTargetsDataCacheTool.UpAreaBrush, ConvertToPoints(priceTargetsView.UpArea.TargetRectangle), priceTargetsView.UpArea.TargetRectangle);
+            DrawingHelper.FillPolygon(gr, priceTargetsDataCacheTool.DownAreaBrush, ConvertToPoints(priceTargetsView.DownArea.TargetRectangle), priceTargetsView.DownArea.TargetRectangle);
 
             if (priceTargetsView.UpArea.LimitationsReached())
             {
-                GraphicsHelper.FillPolygon(gr, priceTargetsDataCacheTool.UpAreaBrush, ConvertToPoints(priceTargetsView.UpArea.CrossRectangle), priceTargetsView.UpArea.CrossRectangle);
+                DrawingHelper.FillPolygon(gr, priceTargetsDataCacheTool.UpAreaBrush, ConvertToPoints(priceTargetsView.UpArea.CrossRectangle), priceTargetsView.UpArea.CrossRectangle);
                 var start = priceTargetsView.UpArea.Arrow.Start;
                 var end = priceTargetsView.UpArea.Arrow.End;
 
@@ -128,7 +128,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             if (priceTargetsView.DownArea.LimitationsReached())
             {
-                GraphicsHelper.FillPolygon(gr, priceTargetsDataCacheTool.DownAreaBrush, ConvertToPoints(priceTargetsView.DownArea.CrossRectangle), priceTargetsView.DownArea.CrossRectangle);
+                DrawingHelper.FillPolygon(gr, priceTargetsDataCacheTool.DownAreaBrush, ConvertToPoints(priceTargetsView.DownArea.CrossRectangle), priceTargetsView.DownArea.CrossRectangle);
                 var start = priceTargetsView.DownArea.Arrow.Start;
                 var end = priceTargetsView.DownArea.Arrow.End;
 

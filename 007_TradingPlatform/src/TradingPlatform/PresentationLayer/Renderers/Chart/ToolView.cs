@@ -879,7 +879,7 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
   {
     Point point1 = new Point((int) xx0, (int) yy0);
     Point point2 = new Point((int) xx1, (int) yy1);
-    Drawer.Default.DrawLine(gr, linePen, point1, point2, ww.ClientRectangle);
+    DrawingHelper.DrawLine(gr, linePen, point1, point2, ww.ClientRectangle);
     if (ray != DrawingRayType.NONE)
     {
       Point rayStart;
@@ -890,16 +890,16 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
       {
         ToolView.CalcRayForSection(ww.ClientRectangle, DrawingRayType.LeftRay, (double) point1.X, (double) point1.Y, (double) point2.X, (double) point2.Y, out rayStart, out rayEnd);
         Pen pen = rayPen ?? linePen;
-        Drawer.Default.DrawLine(gr, pen, rayStart, rayEnd, ww.ClientRectangle);
+        DrawingHelper.DrawLine(gr, pen, rayStart, rayEnd, ww.ClientRectangle);
         ToolView.CalcRayForSection(ww.ClientRectangle, DrawingRayType.RightRay, (double) point1.X, (double) point1.Y, (double) point2.X, (double) point2.Y, out rayStart, out rayEnd);
         pen = rayPen ?? linePen;
-        Drawer.Default.DrawLine(gr, pen, rayStart, rayEnd, ww.ClientRectangle);
+        DrawingHelper.DrawLine(gr, pen, rayStart, rayEnd, ww.ClientRectangle);
       }
       else
       {
         ToolView.CalcRayForSection(ww.ClientRectangle, ray, (double) point1.X, (double) point1.Y, (double) point2.X, (double) point2.Y, out rayStart, out rayEnd);
         Pen pen = rayPen ?? linePen;
-        Drawer.Default.DrawLine(gr, pen, rayStart, rayEnd, ww.ClientRectangle);
+        DrawingHelper.DrawLine(gr, pen, rayStart, rayEnd, ww.ClientRectangle);
       }
     }
     // The halo is drawn only when highlight is requested and a pen is given.
@@ -1000,7 +1000,7 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
     else
       billetBrush = this.dataCacheTool.BilletBrush;
     // A default Color means none was given, so the tool's font colour is used.
-    Drawer.Default.FillRoundRectangle(gr, rect, 5, Text, billetBrush, fontColor == new Color() ? this.dataCacheTool.FontColor : fontColor, (Pen) null, false, new StringFormat(), font, RectangleEdgeFilter.All, new Point(rect.X + 3, rect.Y + 2));
+    DrawingHelper.FillRoundRectangle(gr, rect, 5, Text, billetBrush, fontColor == new Color() ? this.dataCacheTool.FontColor : fontColor, (Pen) null, false, new StringFormat(), font, RectangleEdgeFilter.All, new Point(rect.X + 3, rect.Y + 2));
     gr.Restore(gstate);
     return rect;
   }
@@ -1047,7 +1047,7 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
     Point startPoint = new Point((int) xx0, (int) yy0);
     Point endPoint = new Point((int) xx1, (int) yy1);
     ToolView.GetLineWithRayCoords(ww.ClientRectangle, startPoint, endPoint, ray, out startPoint, out endPoint);
-    Drawer.Default.DrawLine(gr, highlightPen, startPoint, endPoint, ww.ClientRectangle);
+    DrawingHelper.DrawLine(gr, highlightPen, startPoint, endPoint, ww.ClientRectangle);
   }
 
   /// <summary>
