@@ -35,7 +35,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         public override bool IsSelectCheck(int x, int y, System.Drawing.Rectangle screenRect)
         {
-            return IsSelectedLineWithRay(this.startPoint, this.endPoint, this.angledLineTool.냯(), screenRect, x, y);
+            return IsSelectedLineWithRay(this.startPoint, this.endPoint, this.angledLineTool.CurrentRayType(), screenRect, x, y);
         }
 
         /// <summary>
@@ -69,7 +69,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             base.UpdateScreenPoints(ww, cashItemSeries);
             // While this flag is set, the angle and distance are rebuilt from both anchor points
             // rather than the end point being derived from them.
-            if (this.낒냕냕.낒낣냪)
+            if (this.movement.ShowAllPoints)
             {
                 this.startPoint = new System.Drawing.Point(base.screenPoints[0][0], base.screenPoints[0][1]);
                 this.endPoint = new System.Drawing.Point(base.screenPoints[1][0], base.screenPoints[1][1]);
@@ -84,7 +84,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         protected override void DrawAllPoints(Graphics gr, ChartWindow ww)
         {
-            if (this.낒냕냕.낒낣냪)
+            if (this.movement.ShowAllPoints)
             {
                 base.DrawAllPoints(gr, ww);
                 return;
@@ -131,7 +131,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             if (this.angledLineTool.Ray)
             {
-                DrawingRayType rayType = this.angledLineTool.냯();
+                DrawingRayType rayType = this.angledLineTool.CurrentRayType();
                 ToolView.DrawLineWithRay(gr, window, start.X, start.Y, end.X, end.Y, rayType, base.dataCacheTool.Pen, base.dataCacheTool.PenRay, false, null);
                 return;
             }

@@ -46,7 +46,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             try
             {
-                if (this.낒냕낗.낒낣낕 >= 0 && this.dataCacheTool is FillableDataCacheTool && base.낒냕냕.낒낣넑)
+                if (this.selection.CurrentIndex >= 0 && this.dataCacheTool is FillableDataCacheTool && base.movement.IsMoving)
                 {
                     double[] points;
                     List<double[]> list = this.CalculateArcPoints(window, out points, false, false, null);
@@ -98,7 +98,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             base.ProcessMoveStart();
             // Point indexes 0 and 1 are the base points; moving one of them keeps the arc height
             // that was saved earlier.
-            if (base.낒냕냕.낒낣냟 == 0 || base.낒냕냕.낒낣냟 == 1)
+            if (base.movement.ActivePointIndex == 0 || base.movement.ActivePointIndex == 1)
             {
                 this.isBasePointMoving = true;
             }

@@ -52,17 +52,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             int num = FindSelectedPoint(x, y);
             if (num > -1)
             {
-                this.낒냕냕.낒낣냟 = num;
+                this.movement.ActivePointIndex = num;
                 return true;
             }
             // A click on the billet selects the tool without taking a point, and the method
             // returns false so no point drag starts.
             if (BilletIsSelectCheck(x, y))
             {
-                this.낒냕냕.PrevX = x;
-                this.낒냕냕.낒낣났 = y;
-                this.낒냕냕.PrevScreenPoints = null;
-                this.낒냕낗.CurrentState = SelectionState.Selected;
+                this.movement.PrevX = x;
+                this.movement.PrevY = y;
+                this.movement.PrevScreenPoints = null;
+                this.selection.CurrentState = SelectionState.Selected;
             }
             return false;
         }

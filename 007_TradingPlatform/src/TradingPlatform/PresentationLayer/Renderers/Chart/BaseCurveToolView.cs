@@ -32,7 +32,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 dataCacheTool.ForceUpdateAdditionalPoints = false;
                 // A forced update rebuilds the additional points before they are projected to the
                 // screen.
-                this.낿(ww, -1, cashItemSeries);
+                this.UpdateAdditionalPoints(ww, -1, cashItemSeries);
             }
             base.UpdateScreenPointsALL(ww, cashItemSeries, false);
             ChartCashItemSeriesDataType chartCashSeriesDataType = ChartCashItemSeriesDataType.Absolute;

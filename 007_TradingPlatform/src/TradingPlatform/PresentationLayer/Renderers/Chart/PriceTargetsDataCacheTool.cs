@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// This drawing marks a long or short trade with entry, TP and SL levels. It owns the TP and SL
     /// fill brushes and the arrow pen it creates.
     /// </summary>
-    public class PriceTargetsDataCacheTool : DataCacheTool
+    public partial class PriceTargetsDataCacheTool : DataCacheTool
     {
         private const string topPointName = "TopPoint";
         private const string middlePointName = "MiddlePoint";
@@ -539,13 +539,20 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             AbsoluteAndPercents = 0,
             OnlyAbsolute = 1,
-            OnlyPercents = 2
+            OnlyPercents = 2,
+            Common = 3,
+            Extended = 4,
+            NoShow = 5,
+            Default = 6
         }
         internal enum LabelPositionValue
         {
             InsideLong = 0,
             OutsideLong = 1,
-            InsideShort = 2
+            InsideShort = 2,
+            Left = 3,
+            Right = 4,
+            Default = 5
         }
 
         internal enum VolumeAssetValue

@@ -138,19 +138,19 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             var shouldDrawAlways = priceTargetsDataCacheTool.EnableAlwaysShowStats || 
                                    (Selection.CurrentState == SelectionState.Hovered || Selection.CurrentState == SelectionState.Selected);
 
-            if (priceTargetsDataCacheTool.LabelView != PriceTargetsDataCacheTool.LabelViewType.NoShow && shouldDrawAlways)
+            if (priceTargetsDataCacheTool.LabelView != PriceTargetsDataCacheTool.LabelViewValue.NoShow && shouldDrawAlways)
             {
                 var indent = commonX;
                 // div picks the anchor from the text width: 2 centres the label, 1 right-aligns it
                 // before the left edge, and a very large value makes the shift round to zero, so
                 // it is left-aligned.
                 var div = 2;
-                if (priceTargetsDataCacheTool.LabelPosition == PriceTargetsDataCacheTool.LabelPositionType.Left)
+                if (priceTargetsDataCacheTool.LabelPosition == PriceTargetsDataCacheTool.LabelPositionValue.Left)
                 {
                     indent = middleLineStartX - LabelIndent;
                     div = 1;
                 }
-                else if (priceTargetsDataCacheTool.LabelPosition == PriceTargetsDataCacheTool.LabelPositionType.Right)
+                else if (priceTargetsDataCacheTool.LabelPosition == PriceTargetsDataCacheTool.LabelPositionValue.Right)
                 {
                     indent = middleLineEndX + offset;
                     div = 100000;
@@ -224,19 +224,19 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         new NativeMenuItem
                         {
                             Text = loc._(Strings.Common, null, Strings.LocalizationGroup), IsCheckable = true, 
-                            Checked = priceTargetsDataCacheTool.LabelView == PriceTargetsDataCacheTool.LabelViewType.Common, 
+                            Checked = priceTargetsDataCacheTool.LabelView == PriceTargetsDataCacheTool.LabelViewValue.Common, 
                             Action = PriceTargetOptionHandler
                         },
                         new NativeMenuItem
                         {
                             Text = loc._(Strings.ExtendedStats, null, Strings.LocalizationGroup), IsCheckable = true, 
-                            Checked = priceTargetsDataCacheTool.LabelView == PriceTargetsDataCacheTool.LabelViewType.Extended, 
+                            Checked = priceTargetsDataCacheTool.LabelView == PriceTargetsDataCacheTool.LabelViewValue.Extended, 
                             Action = PriceTargetOptionHandler2
                         },
                         new NativeMenuItem
                         {
                             Text = loc._(Strings.NoShow, null, Strings.LocalizationGroup), IsCheckable = true, 
-                            Checked = priceTargetsDataCacheTool.LabelView == PriceTargetsDataCacheTool.LabelViewType.NoShow, 
+                            Checked = priceTargetsDataCacheTool.LabelView == PriceTargetsDataCacheTool.LabelViewValue.NoShow, 
                             Action = PriceTargetOptionHandler3
                         },
                     },
@@ -248,17 +248,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         private void PriceTargetOptionHandler(NativeMenuItem menuItem)
         {
-            priceTargetsDataCacheTool.LabelView = PriceTargetsDataCacheTool.LabelViewType.Common;
+            priceTargetsDataCacheTool.LabelView = PriceTargetsDataCacheTool.LabelViewValue.Common;
         }
 
         private void PriceTargetOptionHandler2(NativeMenuItem menuItem)
         {
-            priceTargetsDataCacheTool.LabelView = PriceTargetsDataCacheTool.LabelViewType.Extended;
+            priceTargetsDataCacheTool.LabelView = PriceTargetsDataCacheTool.LabelViewValue.Extended;
         }
 
         private void PriceTargetOptionHandler3(NativeMenuItem menuItem)
         {
-            priceTargetsDataCacheTool.LabelView = PriceTargetsDataCacheTool.LabelViewType.NoShow;
+            priceTargetsDataCacheTool.LabelView = PriceTargetsDataCacheTool.LabelViewValue.NoShow;
         }
     }
 }

@@ -6,6 +6,7 @@ using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Utils;
 
 using TradingPlatform.PresentationLayer.Renderers.Chart;
+using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -3,7 +3,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 /// <summary>
 /// Selection state of one tool view. A change is passed on to the view so it can redraw.
 /// </summary>
-public class Selection
+public partial class Selection
 {
     private SelectionState m_currentState;
     internal int CurrentIndex;

@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>
     /// Chart tool to display TPAStrategy.
     /// </summary>
-    public class TPAStrategyDataCacheTool : PriceTargetsDataCacheTool
+    public partial class TPAStrategyDataCacheTool : PriceTargetsDataCacheTool
     {
         /// <summary>
         /// Tool identifier.
@@ -171,8 +171,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             : base()
         {
             IsTemplateAllowed = false;
-            LabelView = LabelViewType.Default;
-            LabelPosition = LabelPositionType.Default;
+            LabelView = LabelViewValue.Default;
+            LabelPosition = LabelPositionValue.Default;
 
             // No strategy has been created yet, so these assignments are not stored.
             ConfirmRun = ConfirmStop = true;
@@ -202,8 +202,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // An existing strategy already has both points, so Dispose does not treat this tool as
             // unfinished and remove the strategy.
             PointsInitialized = 2;
-            LabelView = LabelViewType.Default;
-            LabelPosition = LabelPositionType.Default;
+            LabelView = LabelViewValue.Default;
+            LabelPosition = LabelPositionValue.Default;
             tpaStrategy = strat;
 
             Init();

@@ -252,7 +252,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 screenPoints[pointNo][0] = (int)newX;
                 screenPoints[pointNo][1] = (int)newY;
                 if (callUpdateAdditionalPoints)
-                    this.낿(ww, pointNo, cashItemSeries);
+                    this.UpdateAdditionalPoints(ww, pointNo, cashItemSeries);
                 if (callFireUpdate)
                     this.FireUpdate();
                 this.dataCacheTool.OnMoveTool(this.ChartID);

@@ -220,7 +220,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // chart is not null-checked here; the handlers are only subscribed after chart has
             // been set in Draw.
-            return 낒냕냕.낒낣넑 || (dataCacheTool ?.Symbol == null || !dataCacheTool.Symbol.Equals(chart.Instrument));
+            return movement.IsMoving || (dataCacheTool ?.Symbol == null || !dataCacheTool.Symbol.Equals(chart.Instrument));
         }
 
         public override void Dispose()
