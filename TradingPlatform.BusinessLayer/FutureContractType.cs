@@ -32,4 +32,5 @@ public enum FutureContractType
     WeekFuture = 602,
     // names 035's QUAREVIA vendor uses
     Active = Definite,
+    Quarterly = 700, // the POC line's quarterly contracts (h/chartD)
 }

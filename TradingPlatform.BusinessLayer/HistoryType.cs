@@ -26,4 +26,6 @@ public enum HistoryType
     // 007's simulation controls' names (h/sim)
     Trades = Last,
     OpenInterest = 8,
+    Depth = 9, // the alert lines' market-depth charts (h/chartD)
+    News = 10, // the alert lines' news charts (h/chartD)
 }

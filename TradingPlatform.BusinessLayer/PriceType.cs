@@ -30,4 +30,7 @@ public enum PriceType
     /// <summary>The item's weight where it carries no volume (e.g. index or mark items).</summary>
     Weight,
     FundingRates = FundingRate,
+    ChartPrice = 400, // the alert lines: the price the chart shows (h/chartD)
+    StartPrice = 401, // the alert lines: the price at the line's start (h/chartD)
+    MidPoint = 402, // the alert lines: the bid/ask midpoint (h/chartD)
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>Lets the dependent setting be edited only while the parent's value is one of the given values.</summary>
-public class SettingItemRelationEnability : SettingItemRelation
+public partial class SettingItemRelationEnability : SettingItemRelation
 {
     public SettingItemRelationEnability(string parentName, params object[] values)
         : base(new Dictionary<string, IEnumerable<object>> { [parentName] = values ?? Array.Empty<object>() })

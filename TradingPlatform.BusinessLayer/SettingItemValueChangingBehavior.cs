@@ -13,4 +13,5 @@ public enum SettingItemValueChangingBehavior
     // the chart files' names (h/charta)
     WithRecalculate = Immediately,
     ImmediatelyAfterEndEditOnly = OnLostFocus,
+    Partially = 400, // the custom profile's settings: applied in part while editing (h/chartD)
 }

@@ -54,4 +54,5 @@ public enum SymbolType
     Commodity = Commodities,
     Spread = 132,
     Bundle,
+    Margin = 400, // the POC line's margin symbols (h/chartD)
 }

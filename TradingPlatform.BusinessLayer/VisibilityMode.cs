@@ -39,4 +39,7 @@ public enum VisibilityMode
     All = ALL,
     // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
     HideAll = HiddenInGUI,
+    CategoryOnly = 400, // the alert line's settings shown only in their category (h/chartD)
+    DisplayOnly = 401, // the Gann fan's settings shown, not edited (h/chartD)
+    Drawing = 402, // the text tool's settings shown while drawing (h/chartD)
 }

@@ -441,7 +441,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 var price = this.Price;
                 // A fictitious symbol has no usable tick size, so the default step and precision
                 // of 5 decimals are kept.
-                if (this.Symbol != null && this.Symbol.State != BusinessObjectState.Fictitious)
+                if (this.Symbol != null && this.Symbol.State != BusinessObjectState.Fake)
                 {
                     step = this.Symbol.TickSize;
                     // The shown price is snapped to the tick grid so the editor starts on a valid
@@ -885,7 +885,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // A missing or fictitious symbol cannot be monitored, so no alert is created until a
             // real symbol is set.
-            if (this.Symbol == null || this.Symbol.State == BusinessObjectState.Fictitious)
+            if (this.Symbol == null || this.Symbol.State == BusinessObjectState.Fake)
                 return;
 
             // Errors from creating or starting the alert are not caught here and reach the caller.
@@ -914,7 +914,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // Without an id there is nothing to edit. A fictitious symbol cannot produce
             // parameters.
-            if (string.IsNullOrEmpty(this.AlertMonitorId) || this.Symbol.State == BusinessObjectState.Fictitious)
+            if (string.IsNullOrEmpty(this.AlertMonitorId) || this.Symbol.State == BusinessObjectState.Fake)
                 return;
 
             try

@@ -153,7 +153,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 		{
 			TPAStrategyDataCacheTool tpaTool = new TPAStrategyDataCacheTool(strategy);
 			tpaTool.Symbol = chart.Model.Symbol;
-			IList<SettingItem> defaultSettings = Application.Instance.Settings.GetDefaultSettings(TemplateType.DataCacheTool, tpaTool.Name);
+			IList<SettingItem> defaultSettings = Application.Instance.Settings.GetDefaultSettings(TemplateType.Drawing, tpaTool.Name);
 			if (defaultSettings != null)
 				tpaTool.Settings = defaultSettings;
 

@@ -18,6 +18,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         FloatingLeft, 
        
         [Description("Floating right")]
-        FloatingRight
+        FloatingRight,
+        Level,
+        Auto
     }
 }

@@ -332,7 +332,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // level below.
                 settings.GetItemByName(g.qf.낭넆()).VisibilityMode = VisibilityMode.DisplayOnly;
 
-                SettingItemSeparatorGroup sV1 = new SettingItemSeparatorGroup(g.qf.낙낶(), index: 0);
+                SettingItemSeparatorGroup sV1 = new SettingItemSeparatorGroup(g.qf.낙낶(), sortIndex: 0);
                 settings.Add(new SettingItemBooleanSwitcher(g.qf.낙낾(), showFilledArea, 0) { Text = loc._(g.qf.낙낓(), defValue: g.qf.냮낥()), SeparatorGroup = sV1 });
                 settings.Add(new SettingItemColor(g.qf.낙낻(), commonFilledAreaStyle, 0)
                 {
@@ -358,7 +358,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 for (int i = 0; i < LevelOptions.Length; i++)
                 {
                     LevelOption level = LevelOptions[i];
-                    SettingItemSeparatorGroup sV2 = new SettingItemSeparatorGroup(g.qf.냐(), index: i);
+                    SettingItemSeparatorGroup sV2 = new SettingItemSeparatorGroup(g.qf.냐(), sortIndex: i);
 
                     iLocalization.Add(new SettingItemBooleanSwitcher(g.qf.넌낞() + level.Name + g.qf.냮냽(), level.Enable, 0) { Text = loc._(g.qf.냮낝() + level.Name, defValue: g.qf.냮낥()), SeparatorGroup = sV2 });
                     // Per-level controls are shown only while the level is enabled.

@@ -128,7 +128,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             
                 // The ray style item hides the checkbox, colour and width, so only the line style
                 // is edited here.
-                settings.Add(new SettingItemLineOptions(g.qf.낙냧(), value: new LineOptions() { WithCheckBox = false, WithColor = false, WithNumeric = false, LineStyle = this.StyleRay }, order: 10) { Text = loc._(g.qf.낙냧(), defValue: g.qf.냮냷()) });
+                settings.Add(new SettingItemLineOptions(g.qf.낙냧(), value: new LineOptions() { WithCheckBox = false, WithColor = false, WithNumeric = false, LineStyle = this.StyleRay }, sortIndex: 10) { Text = loc._(g.qf.낙냧(), defValue: g.qf.냮냷()) });
                                 
                 return settings;
             }

@@ -15,7 +15,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             Value,
             CustomText,
             ValueAndCustomText,
-            CustomTextAndValue
+            CustomTextAndValue,
+            PricePoints,
+            LastValue
         }
 
         public enum LineLabelPosition
@@ -28,7 +30,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             MiddleRight,
             BottomLeft,
             BottomCenter,
-            BottomRight
+            BottomRight,
+            Left,
+            Center,
+            Right
         }
 
         public enum LineLabelRotation

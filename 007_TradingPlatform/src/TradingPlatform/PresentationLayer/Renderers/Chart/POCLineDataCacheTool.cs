@@ -194,7 +194,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             AllowSecondaryPOCConfiguration = true;
             ShowPOC2 = false;
-            POC2Style = LineStyle.Dashline;
+            POC2Style = LineStyle.Dash;
 
             //options for the parent class HorizontalLineDataCacheTool
             ShowLabel = true;

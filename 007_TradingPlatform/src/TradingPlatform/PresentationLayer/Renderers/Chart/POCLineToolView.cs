@@ -113,11 +113,11 @@ public class POCLineToolView : HorizontalLineToolView
 				int screenY = (int)Math.Round(ww.PointsConverter.GetScreenY(pOCLineDataCacheTool.POC2Price));
 				// The second line follows the main line's left ray setting and always reaches the
 				// right edge of the window.
-				DrawingRayType rayType = pOCLineDataCacheTool.LeftRay ? DrawingRayType.Both : DrawingRayType.None;
-				DrawLineWithRay(gr, ww, screenPoints[0][0], screenY, ww.ClientRectangle.Right, screenY, rayType, pOCLineDataCacheTool.poc2Pen, pOCLineDataCacheTool.poc2Pen, dataCached: false, dataCacheTool.PenHalo);
+				DrawingRayType rayType = pOCLineDataCacheTool.LeftRay ? DrawingRayType.DoubleRay : DrawingRayType.NoRay;
+				DrawLineWithRay(gr, ww, screenPoints[0][0], screenY, ww.ClientRectangle.Right, screenY, rayType, pOCLineDataCacheTool.poc2Pen, pOCLineDataCacheTool.poc2Pen, highlight: false, dataCacheTool.PenHalo);
 				string text = chart.Model.Symbol.FormatPrice(pOCLineDataCacheTool.POC2Price) + LangGen.qf.낭냔() + VolumeProfileUtils.FormatValue(pOCLineDataCacheTool.POC2Value, pOCLineDataCacheTool.Field, chart.Model.Symbol, chart.FormattedValueProvider);
 				CalculatePosForBillet(gr, ww, ww.ClientRectangle, pOCLineDataCacheTool.BilletPosition, text, pOCLineDataCacheTool.RayType, pOCLineDataCacheTool.Font, screenPoints[0][0], screenY, 0, floatingRightDeltaX, out var screenX, out var screenY2);
-				DrawBilletWithText(gr, text, pOCLineDataCacheTool.Font, new Point(screenX, screenY2), color: default(Color));
+				DrawBilletWithText(gr, text, pOCLineDataCacheTool.Font, new Point(screenX, screenY2), fontColor: default(Color));
 			}
 		}
 		// With a left ray the line starts off-screen, so the menus are pinned 10 px inside the

@@ -248,18 +248,18 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     if ((int)textSize.Width < layoutRectangle.Width)
                                     {
                                         NativeAlignment innerTextAlignment = rectangleTool.InnerTextAlignment;
-                                        if (innerTextAlignment == NativeAlignment.NearAlignment)
+                                        if (innerTextAlignment == NativeAlignment.Left)
                                         {
                                             난.난낦.낿(gr, rectangleTool.MiddleLinePen, new Point(layoutRectangle.Left + (int)textSize.Width, middleY), new Point(layoutRectangle.Right, middleY), rectangle);
                                         }
-                                        else if (innerTextAlignment == NativeAlignment.CenterAlignment)
+                                        else if (innerTextAlignment == NativeAlignment.Center)
                                         {
                                             int halfWidth = layoutRectangle.Width / 2;
                                             int halfTextWidth = (int)textSize.Width / 2;
                                             난.난낦.낿(gr, rectangleTool.MiddleLinePen, new Point(layoutRectangle.Left, middleY), new Point(layoutRectangle.Left + halfWidth - halfTextWidth, middleY), rectangle);
                                             난.난낦.낿(gr, rectangleTool.MiddleLinePen, new Point(layoutRectangle.Right - halfWidth + halfTextWidth, middleY), new Point(layoutRectangle.Right, middleY), rectangle);
                                         }
-                                        else if (innerTextAlignment == NativeAlignment.FarAlignment)
+                                        else if (innerTextAlignment == NativeAlignment.Right)
                                         {
                                             난.난낦.낿(gr, rectangleTool.MiddleLinePen, new Point(layoutRectangle.Left, middleY), new Point(layoutRectangle.Right - (int)textSize.Width, middleY), rectangle);
                                         }
@@ -469,7 +469,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // The ray test applies only to non-vertical edges when rays are on. Otherwise the
             // point must lie within HitTestSize of the segment, measured as a squared distance.
-            return (dataCacheTool.RayType != DrawingRayType.None && start.X != end.X && IsSelectedLineWithRay(start, end, screenRect, x, y)) || ChartMath.CalcDistanceSqrFromPointToSection(start, end, x, y) <= dataCacheTool.HitTestSize;
+            return (dataCacheTool.RayType != DrawingRayType.NoRay && start.X != end.X && IsSelectedLineWithRay(start, end, screenRect, x, y)) || ChartMath.CalcDistanceSqrFromPointToSection(start, end, x, y) <= dataCacheTool.HitTestSize;
         }
     }
 }

@@ -131,7 +131,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     new SelectItem(nameof(Constants.Title), (int)this.TextLocation), 
                     new List<SelectItem>()
                     {
-                        new SelectItem(Constants.Bottom, (int)TextAreaLocation.Bottom),
+                        new SelectItem(Constants.Bottom, (int)TextAreaLocation.Botton),
                         new SelectItem(Constants.Top, (int)TextAreaLocation.Top)
                     },
                     60)

@@ -77,7 +77,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             this.DrawSymbol(gr);
 
-            if (this.CurrentState == SelectionState.Selected)
+            if (this.Selection.CurrentState == SelectionState.Selected)
                 this.DrawAllPoints(gr, ww);
 
             // The callout is only placed once exactly one point has been initialised.
@@ -94,7 +94,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // While the tool is still being created, the text is only drawn if it is marked as
             // shown.
-            if (this.CurrentState != SelectionState.Created || this.symbolNoteTool.IsTextShown)
+            if (this.Selection.CurrentState != SelectionState.Created || this.symbolNoteTool.IsTextShown)
                 base.DrawTextArea(gr, this.TextArea, this.SelectedArea);
         }
 

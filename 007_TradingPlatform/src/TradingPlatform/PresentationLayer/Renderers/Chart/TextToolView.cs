@@ -120,7 +120,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             this.UpdateTextSize(gr);
 
-            if (this.CurrentState == SelectionState.Selected && !this.Locked)
+            if (this.Selection.CurrentState == SelectionState.Selected && !this.Locked)
                 this.DrawCorners(gr, selectedRect, this.IsHovered);
 
             var path = this.GetTextArea(textRect);
@@ -185,7 +185,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             this.DrawTextArea(gr, this.TextArea, this.SelectedArea);
 
-            if (this.CurrentState == SelectionState.Selected)
+            if (this.Selection.CurrentState == SelectionState.Selected)
                 this.DrawAllPoints(gr, ww);
         }
 

@@ -880,7 +880,7 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
     Point point1 = new Point((int) xx0, (int) yy0);
     Point point2 = new Point((int) xx1, (int) yy1);
     DrawingHelper.DrawLine(gr, linePen, point1, point2, ww.ClientRectangle);
-    if (ray != DrawingRayType.NONE)
+    if (ray != DrawingRayType.NoRay)
     {
       Point rayStart;
       Point rayEnd;
@@ -1083,7 +1083,7 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
     double num4 = ((double) (rect.Y + rect.Height) - yy0) * (xx1 - xx0) / (yy1 - yy0) + xx0;
     if (num4 > (double) rect.X && num4 < (double) rect.Width)
       pointList.Add(new Point((int) num4, rect.Y + rect.Height));
-    if (pointList.Count != 2 || ray == DrawingRayType.NONE)
+    if (pointList.Count != 2 || ray == DrawingRayType.NoRay)
       return;
     int x1 = 0;
     int x2 = 0;
