@@ -1,5 +1,5 @@
 // Chart centre (h/charta): the geometry of the price-targets tool (its view draws what this computes); absent from
-// the repository, written from PriceTargetsToolView's calls: the entry line and the upper/lower target lines give an
+// the repository, written from PriceTargetsToolView's calls (its areas in whole pixels, as the view fills them): the entry line and the upper/lower target lines give an
 // up area and a down area, each with a label text of its distance from the entry.
 using System;
 using System.Drawing;
@@ -30,9 +30,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// window when the target lies outside it (then an arrow points to it).</summary>
     public class PriceTargetArea
     {
-        public RectangleF TargetRectangle { get; internal set; }
+        public Rectangle TargetRectangle { get; internal set; }
 
-        public RectangleF CrossRectangle { get; internal set; }
+        public Rectangle CrossRectangle { get; internal set; }
 
         public TargetArrow Arrow { get; internal set; }
 
@@ -100,18 +100,18 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             float bottom = Math.Max(entry, target);
             float cutTop = this.bounds.IsEmpty ? top : Math.Max(top, this.bounds.Top);
             float cutBottom = this.bounds.IsEmpty ? bottom : Math.Min(bottom, this.bounds.Bottom);
-            area.TargetRectangle = new RectangleF(left, cutTop, width, Math.Max(0, cutBottom - cutTop));
+            area.TargetRectangle = Rectangle.Round(new RectangleF(left, cutTop, width, Math.Max(0, cutBottom - cutTop)));
             if (!this.bounds.IsEmpty && (top < this.bounds.Top || bottom > this.bounds.Bottom))
             {
                 bool above = top < this.bounds.Top;
                 float edge = above ? this.bounds.Top : this.bounds.Bottom;
-                area.CrossRectangle = new RectangleF(left, above ? edge : edge - 6, width, 6);
+                area.CrossRectangle = Rectangle.Round(new RectangleF(left, above ? edge : edge - 6, width, 6));
                 float mid = left + width / 2;
                 area.Arrow = new TargetArrow { Start = new PointF(mid, above ? edge + 20 : edge - 20), End = new PointF(mid, edge) };
             }
             else
             {
-                area.CrossRectangle = RectangleF.Empty;
+                area.CrossRectangle = Rectangle.Empty;
                 area.Arrow = default;
             }
         }

@@ -29,9 +29,7 @@ namespace TradingPlatform.PresentationLayer
 
         public static void FillPolygon(Graphics gr, Brush brush, Point[] points, Rectangle clip) => 난.난낦.낒(gr, brush, points, clip);
 
-        public static void FillPolygon(Graphics gr, Brush brush, PointF[] points, RectangleF clip) => 난.난낦.낒(gr, brush, points, Rectangle.Ceiling(clip));
 
-        public static void FillPolygon(Graphics gr, Brush brush, Point[] points, RectangleF clip) => 난.난낦.낒(gr, brush, points, Rectangle.Ceiling(clip));
 
         public static void DrawCurve(Graphics gr, Pen pen, PointF[] points, Rectangle clip) => 난.난낦.낒(gr, pen, points, clip);
 

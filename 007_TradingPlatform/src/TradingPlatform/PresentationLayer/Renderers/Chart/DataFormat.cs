@@ -11,6 +11,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         None,
 
         [Description("Percent")]
-        Percent
+        Percent,
+
+        [Description("Absolute")]
+        Absolute
     }
 }

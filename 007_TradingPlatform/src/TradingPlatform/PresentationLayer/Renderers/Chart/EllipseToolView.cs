@@ -50,9 +50,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // While a point of a fillable tool is dragged, a preview is built from the live
                 // screen points. It is drawn only when the computed axis points differ from point
                 // 2 by more than 2 px.
-                if (Tool.MovingPoint >= 0 && dataCacheTool is FillableDataCacheTool && Tool.IsMovedAny)
+                if (movement.ActivePointIndex >= 0 && dataCacheTool is FillableDataCacheTool && movement.IsMoving)
                 {
-                    var previewPoints = CalculateEllipsePoints(ww, out var firstAxisPoint, out var secondAxisPoint, Tool.MovingPoint, false, false);
+                    var previewPoints = CalculateEllipsePoints(ww, out var firstAxisPoint, out var secondAxisPoint, movement.ActivePointIndex, false, false);
                     var firstAxisScreen = new Point((int)ww.PointsConverter.GetScreenX(firstAxisPoint[0]), (int)ww.PointsConverter.GetScreenY(firstAxisPoint[1]));
                     var secondAxisScreen = new Point((int)ww.PointsConverter.GetScreenX(secondAxisPoint[0]), (int)ww.PointsConverter.GetScreenY(secondAxisPoint[1]));
 
@@ -117,7 +117,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             base.ProcessMoveStart();
             // Points 0 and 1 define the major axis. Dragging either one keeps the saved minor
             // radius, so the ellipse does not collapse.
-            if (Tool.MovingPoint == 0 || Tool.MovingPoint == 1)
+            if (movement.ActivePointIndex == 0 || movement.ActivePointIndex == 1)
             {
                 this.isAxisPointMoving = true;
             }

@@ -106,13 +106,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // The direct arcs are drawn only while an anchor is being dragged and the anchor
                 // distance differs from the cached one by at least 0.2 px, which means the cached
                 // curve points are out of date.
-                if (hoverActiveBehavior.LastActivePointIndex >= 0 && hoverActiveBehavior.hasChangeDiraction && Math.Abs(distance - lastDistance) >= 0.2)
+                if (movement.ActivePointIndex >= 0 && movement.IsMoving && Math.Abs(distance - lastDistance) >= 0.2)
                     DrawLevelArcs(gr, ww, true);
 
                 FibonacciArcDataCacheTool dct = dataCacheTool as FibonacciArcDataCacheTool;
                 FibonacciLevelOptions[] levels = dct.levelsOptions;
                 double[][] points = dct.Points;
-                Pen p = hoverActiveBehavior.CurrentState == SelectionState.Selected ? dataCacheTool.PenHighlight : dataCacheTool.Pen;
+                Pen p = selection.CurrentState == SelectionState.Selected ? dataCacheTool.PenHighlight : dataCacheTool.Pen;
                 Font font = dct.Font;
                 Color fontColor = dct.FontColor;
                 bool showFullArc = dct.showFullArc;
@@ -136,7 +136,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         // was skipped in calcDoublePoints, since that skip happens when a zero x0
                         // or y0 leaves no points for the level.
                         var points2 = lastCurvePoints.GetRange(i * 40, showFullArc ? 40 : 21).ToArray();
-                        BaseFibonacciDataCacheTool.FibLineStyle fibLineStyle = dct.GetFibLineStyle(hoverActiveBehavior.CurrentState != SelectionState.None, levels, i);
+                        BaseFibonacciDataCacheTool.FibLineStyle fibLineStyle = dct.GetFibLineStyle(selection.CurrentState != SelectionState.None, levels, i);
                         if (showFullArc == true)
                         {
                             if (isSelected)
@@ -205,7 +205,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                 // Billet rectangles are refreshed only in Percent format. In other
                                 // formats billetRects keeps earlier values, and CheckingBillet
                                 // later reads them.
-                                if (dct.dataFormat == FibonacciArcDataCacheTool.DataFormat.Percent)
+                                if (dct.dataFormat == DataFormat.Percent)
                                     billetRects[i] = DrawBilletWithText(gr, text, fibLineStyle.CaptionFont, p1, fibLineStyle.CaptionFontColor);
                             }
                         }

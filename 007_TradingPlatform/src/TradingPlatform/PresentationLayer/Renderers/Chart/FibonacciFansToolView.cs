@@ -128,7 +128,7 @@ public class FibonacciFansToolView : ToolView
 
             // Text is measured before it is cleared, so the right-edge caption is still offset by
             // the width of the percent text even when the text is empty.
-            if (fibonacciFansDataCacheTool.dataFormat==DataDisplayVariants.Absolute)
+            if (fibonacciFansDataCacheTool.dataFormat==FibonacciFansDataCacheTool.DataFormat.None)
             {
                 nText = String.Empty;
             }

@@ -51,17 +51,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 IList<SettingItem> result = base.Settings;
 
-                result.Add(new SettingItemFont(Resources.LabelFont, Font, 22) { Text = ResourceLoader.Get("Text") });
-                result.Add(new SettingItemPairColor(Resources.Colors, new PairColor(FontColor, BilletColor, ResourceLoader.Get("Color"), ResourceLoader.Get("BackgroundColor")), 32) { Text = ResourceLoader.Get("Colors") });
+                result.Add(new SettingItemFont(DrawingResources.LabelFont, Font, 22) { Text = ResourceLoader.Get("Text") });
+                result.Add(new SettingItemPairColor(DrawingResources.Colors, new PairColor(FontColor, BilletColor, ResourceLoader.Get("Color"), ResourceLoader.Get("BackgroundColor")), 32) { Text = ResourceLoader.Get("Colors") });
 
-                result.Add(new SettingItemFibonacciLevelOptions(Resources.HFibLevels, horizontalLevels, 0)
+                result.Add(new SettingItemFibonacciLevelOptions(DrawingResources.HFibLevels, horizontalLevels, 0)
                 {
                     VisualGroup = new SettingItemVisualGroup(ResourceLoader.Get("LevelsAndLines"), 10, null),
                     DecimalPlaces = 3,
                     Increment = 0.001m,
                 });
 
-                result.Add(new SettingItemFibonacciLevelOptions(Resources.VFibLevels, verticalLevels, 0)
+                result.Add(new SettingItemFibonacciLevelOptions(DrawingResources.VFibLevels, verticalLevels, 0)
                 {
                     VisualGroup = new SettingItemVisualGroup(ResourceLoader.Get("VerticalLinesAndLevels"), 20, null),
                     DecimalPlaces = 3,
@@ -75,12 +75,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 base.Settings = value;
                 var items = new SettingsHolder(value);
 
-                if (items.TryGetValue(Resources.LabelFont, out var item))
+                if (items.TryGetValue(DrawingResources.LabelFont, out var item))
                 {
                     Font = (Font)item.Value;
                 }
 
-                if (items.TryGetValue(Resources.Colors, out item))
+                if (items.TryGetValue(DrawingResources.Colors, out item))
                 {
                     var color = (PairColor)item.Value;
 
@@ -88,14 +88,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     BilletColor = color.Color2;
                 }
 
-                if (items.TryGetValue(Resources.HFibLevels, out item))
+                if (items.TryGetValue(DrawingResources.HFibLevels, out item))
                 {
                     // The list is copied, so this tool does not share the list instance held by
                     // the setting item.
                     horizontalLevels = item.GetValue<List<FibonacciLevelOptions>>().ToList();
                 }
 
-                if (items.TryGetValue(Resources.VFibLevels, out item))
+                if (items.TryGetValue(DrawingResources.VFibLevels, out item))
                 {
                     verticalLevels = item.GetValue<List<FibonacciLevelOptions>>().ToList();
                 }

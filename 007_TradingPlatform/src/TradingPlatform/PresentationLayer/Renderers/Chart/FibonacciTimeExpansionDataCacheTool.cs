@@ -43,26 +43,26 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 var dataFormatItems = new List<SelectItem>
                 {
-                    new SelectItem(Resources.Absolute, (int)DataFormat.Absolute),
-                    new SelectItem(Resources.Percent, (int)DataFormat.Percent),
+                    new SelectItem(DrawingResources.Absolute, (int)DataFormat.Absolute),
+                    new SelectItem(DrawingResources.Percent, (int)DataFormat.Percent),
                 };
 
                 // Font, colour and label position items are enabled only while the label format
                 // selector is on Percent.
-                var relation = new SettingItemRelationEnability(Resources.Style, dataFormatItems.First(x => (int)x.Value == (int)DataFormat.Percent));
+                var relation = new SettingItemRelationEnability(DrawingResources.Style, dataFormatItems.First(x => (int)x.Value == (int)DataFormat.Percent));
 
-                result.Add(new SettingItemFont(Resources.Font, Font, 32) { Text = ResourceLoader.Get("Text"), Relation = relation });
-                result.Add(new SettingItemPairColor(Resources.Colors, new PairColor(FontColor, BilletColor, ResourceLoader.Get("Color"), ResourceLoader.Get("BackgroundColor")), 33) { Text = ResourceLoader.Get("Colors"), Relation = relation });
+                result.Add(new SettingItemFont(DrawingResources.Font, Font, 32) { Text = ResourceLoader.Get("Text"), Relation = relation });
+                result.Add(new SettingItemPairColor(DrawingResources.Colors, new PairColor(FontColor, BilletColor, ResourceLoader.Get("Color"), ResourceLoader.Get("BackgroundColor")), 33) { Text = ResourceLoader.Get("Colors"), Relation = relation });
 
                 var billetPositionItems = new List<SelectItem>() {
-                    new SelectItem(Resources.LeftBorder, (int)DrawingBilletPosition.FixedLeft),
-                    new SelectItem(Resources.Right, (int)DrawingBilletPosition.FixedRight),
-                    new SelectItem(Resources.Levels, (int)DrawingBilletPosition.Level),
-                    new SelectItem(Resources.Auto, (int)DrawingBilletPosition.Auto)
+                    new SelectItem(DrawingResources.LeftBorder, (int)DrawingBilletPosition.FixedLeft),
+                    new SelectItem(DrawingResources.Right, (int)DrawingBilletPosition.FixedRight),
+                    new SelectItem(DrawingResources.Levels, (int)DrawingBilletPosition.Level),
+                    new SelectItem(DrawingResources.Auto, (int)DrawingBilletPosition.Auto)
                 };
 
-                result.Add(new SettingItemSelectorLocalized(Resources.XPosition, billetPositionItems.GetItemByValue((int)BilletPosition), billetPositionItems, 31) { Text = ResourceLoader.Get("Label"), Relation = relation });
-                result.Add(new SettingItemSelectorLocalized(Resources.Style, dataFormatItems.GetItemByValue((int)dataFormat), dataFormatItems, 29) { Text = ResourceLoader.Get("LabelFormat") });
+                result.Add(new SettingItemSelectorLocalized(DrawingResources.XPosition, billetPositionItems.GetItemByValue((int)BilletPosition), billetPositionItems, 31) { Text = ResourceLoader.Get("Label"), Relation = relation });
+                result.Add(new SettingItemSelectorLocalized(DrawingResources.Style, dataFormatItems.GetItemByValue((int)dataFormat), dataFormatItems, 29) { Text = ResourceLoader.Get("LabelFormat") });
 
                 return result;
             }
@@ -71,12 +71,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 base.Settings = value;
                 var items = new SettingsHolder(value);
 
-                if (items.TryGetValue(Resources.Font, out var item))
+                if (items.TryGetValue(DrawingResources.Font, out var item))
                 {
                     Font = (Font)item.Value;
                 }
 
-                if (items.TryGetValue(Resources.Colors, out item))
+                if (items.TryGetValue(DrawingResources.Colors, out item))
                 {
                     var color = (PairColor)item.Value;
 
@@ -84,12 +84,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     BilletColor = color.Color2;
                 }
 
-                if (items.TryGetValue(Resources.XPosition, out item))
+                if (items.TryGetValue(DrawingResources.XPosition, out item))
                 {
                     BilletPosition = (DrawingBilletPosition)((SelectItem)item.Value).Value;
                 }
 
-                if (items.TryGetValue(Resources.Style, out item))
+                if (items.TryGetValue(DrawingResources.Style, out item))
                 {
                     // The Style key is reused here: the getter registers it as the enablement
                     // relation for font, colours and label position, and as the label format

@@ -54,7 +54,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             get
             {
                 IList<SettingItem> result = base.ContextSettings;
-                result.Add(new SettingItemColor(Resources.Fill, FillColor, 0) { Text = ResourceLoader.Get("FillColor"), SortIndex = 1 });
+                result.Add(new SettingItemColor(DrawingResources.Fill, FillColor, 0) { Text = ResourceLoader.Get("FillColor"), SortIndex = 1 });
                 return result;
             }
             set
@@ -62,7 +62,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 base.ContextSettings = value;
                 var items = new SettingsHolder(value);
 
-                if (items.TryGetValue(Resources.Fill, out var item))
+                if (items.TryGetValue(DrawingResources.Fill, out var item))
                 {
                     FillColor = (Color)item.Value;
                 }
@@ -78,7 +78,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             get
             {
                 IList<SettingItem> result = base.Settings;
-                result.Add(new SettingItemColor(Resources.Fill, FillColor, 4) { Text = ResourceLoader.Get("FillColor") });
+                result.Add(new SettingItemColor(DrawingResources.Fill, FillColor, 4) { Text = ResourceLoader.Get("FillColor") });
                 return result;
             }
             set
@@ -86,7 +86,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 base.Settings = value;
                 var items = new SettingsHolder(value);
 
-                if (items.TryGetValue(Resources.Fill, out var item))
+                if (items.TryGetValue(DrawingResources.Fill, out var item))
                 {
                     FillColor = (Color)item.Value;
                 }

@@ -128,7 +128,7 @@ public class GannBoxToolView : ToolView
 
                     // Custom levels get a pen that is disposed after use, while shared pens are
                     // left alone.
-                    Pen pen = gannBoxTool.GetLevelPen(fibonacciLevelOptions, selectionManager.CurrentState == SelectionState.Selected);
+                    Pen pen = gannBoxTool.GetLevelPen(fibonacciLevelOptions, selection.CurrentState == SelectionState.Selected);
                     Font font = (fibonacciLevelOptions.UseCustom ? fibonacciLevelOptions.CaptionFont : gannBoxTool.Font);
                     Point point7, point8;
                     point7 = default(Point);
@@ -188,7 +188,7 @@ public class GannBoxToolView : ToolView
                         continue;
                     }
 
-                    Pen pen2 = gannBoxTool.GetLevelPen(fibonacciLevelOptions2, selectionManager.CurrentState == SelectionState.Selected);
+                    Pen pen2 = gannBoxTool.GetLevelPen(fibonacciLevelOptions2, selection.CurrentState == SelectionState.Selected);
                     Font font2 = (fibonacciLevelOptions2.UseCustom ? fibonacciLevelOptions2.CaptionFont : gannBoxTool.Font);
                     Point point11, point12;
                     point11 = default(Point);

@@ -130,7 +130,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <inheritdoc />
         protected override void DrawSelection(Graphics gr, ChartWindow ww, ChartRendererDrawingAdvancedParams param)
         {
-            if (currentSelectingPointIndex == -1 && !isWholeSelection)
+            if (movement.ActivePointIndex == -1 && !movement.MoveWholeTool)
             {
                 for (int i = 0; i < cachedPolylinePoints.Length - 1; i++)
                 {

@@ -123,11 +123,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // LeftRay only the first, RightRay only the second.
                 settings.Add(new SettingItemBoolean(nameof(Loc._IN_FirstRay), this.RayType == DrawingRayType.LeftRay || this.RayType == DrawingRayType.DoubleRay, 3)
                 {
-                    Text = loc._(nameof(Loc._IN_FirstRay), null, nameof(DataCacheAdjustable)),
+                    Text = loc._(nameof(Loc._IN_FirstRay), null, "DataCacheAdjustable"),
                 });
                 settings.Add(new SettingItemBoolean(nameof(Loc._IN_SecondRay), this.RayType == DrawingRayType.RightRay || this.RayType == DrawingRayType.DoubleRay, 3)
                 {
-                    Text = loc._(nameof(Loc._IN_SecondRay), null, nameof(DataCacheAdjustable)),
+                    Text = loc._(nameof(Loc._IN_SecondRay), null, "DataCacheAdjustable"),
                 });
                 // Only the style of this border entry is editable; colour, width and checkbox are
                 // hidden, and its style maps back to StyleRay on set.
@@ -139,11 +139,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     LineStyle = this.StyleRay,
                 }, 4)
                 {
-                    Text = loc._(nameof(Loc._IN_Border), null, nameof(DataCacheAdjustable)),
+                    Text = loc._(nameof(Loc._IN_Border), null, "DataCacheAdjustable"),
                 });
                 settings.Add(new SettingItemLineOptions(nameof(Loc._IN_MiddleLine), this.MiddleLineOption, 50)
                 {
-                    Text = loc._(nameof(Loc._IN_MiddleLine), null, nameof(DataCacheAdjustable)),
+                    Text = loc._(nameof(Loc._IN_MiddleLine), null, "DataCacheAdjustable"),
                 });
 
                 return settings;

@@ -185,7 +185,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         protected override void MoveScreenPoints(ChartWindow ww, int pointNo, double newX, double newY, ChartCashItemSeries cashItemSeries = null,
             bool callFireUpdate = true, bool callUpdateAdditionalPoints = true)
         {
-            if (ToolState.DraggedPointIndex != -1)
+            if (movement.ActivePointIndex != -1)
             {
                 if (pointNo == 1 || pointNo == 0)
                 {
