@@ -80,7 +80,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             get
             {
                 TPAStrategyDataCacheTool a = dataCacheTool as TPAStrategyDataCacheTool;
-                return a != null && a.tpaStrategy != null && (a.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.Stopped || a.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.None);
+                return a != null && a.tpaStrategy != null && (a.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.Stopped || a.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.NotStarted);
             }
         }
         ColorResource warningColorResource = new ColorResource();
@@ -247,7 +247,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 // Stopped and None both count as not running; every other state, including
                 // PendingStop, leads to the stop branch.
-                if (b.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.Stopped || b.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.None)
+                if (b.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.Stopped || b.tpaStrategy.State == TradingPlatform.BusinessLayer.StrategyState.NotStarted)
                 {
                     if (b.ConfirmRun)
                     {
@@ -312,8 +312,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     double entryPrice = dataCacheTool.Points[0][1];
                     // In Buy mode point 2 is the exit and point 3 the stop-loss; in any other mode
                     // the two swap. Entry is always point 0.
-                    double exitPrice = dataCacheTool.Points[mdct.SelectedMode == PriceTargetsDataCacheTool.PriceTargetsMode.Buy ? 2 : 3][1];
-                    double stopLossPrice = dataCacheTool.Points[mdct.SelectedMode == PriceTargetsDataCacheTool.PriceTargetsMode.Buy ? 3 : 2][1];
+                    double exitPrice = dataCacheTool.Points[mdct.SelectedMode == PriceTargetsDataCacheTool.PriceTargetsMode.Long ? 2 : 3][1];
+                    double stopLossPrice = dataCacheTool.Points[mdct.SelectedMode == PriceTargetsDataCacheTool.PriceTargetsMode.Long ? 3 : 2][1];
 
                     // The time window spans the first two points in either order, so dragging
                     // point 1 left of point 0 still gives timeFrom <= timeTo.
@@ -419,7 +419,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     switch (tpaDCT.tpaStrategy.State)
                     {
                         case TradingPlatform.BusinessLayer.StrategyState.Stopped:
-                        case TradingPlatform.BusinessLayer.StrategyState.None:
+                        case TradingPlatform.BusinessLayer.StrategyState.NotStarted:
                             status = g.qf.냴냩();
                             break;
                         case TradingPlatform.BusinessLayer.StrategyState.PendingStop:
@@ -585,7 +585,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         }
         bool IsInputBlocked()
         {
-            if (낒냕냕.낒낣넑)
+            if (movement.IsMoving)
                 return true;
             // Input is ignored when the tool has no symbol or its symbol differs from the chart's
             // instrument, so several strategy tools on shared charts do not react to each other's

@@ -98,7 +98,7 @@ public class FibonacciFansToolView : ToolView
                     new Point(right[0],right[1]),
                     new Point(left[0], left[1])
                 };
-                FillInternalSpace(gr, leftStyle.FillAreaBrush, areaPoints, clientRectangle);
+                DrawingHelper.FillPolygon(gr, leftStyle.FillAreaBrush, areaPoints, clientRectangle);
             }
             // Disabled levels skip this assignment, so a wedge always spans two consecutive
             // enabled rays.

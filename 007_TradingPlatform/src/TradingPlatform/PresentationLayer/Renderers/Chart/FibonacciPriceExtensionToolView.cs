@@ -16,7 +16,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Human-readable name for the draw component.
         /// </summary>
-        public override string Title => BusinessLayer.EnumExtensions.GetDescription(BusinessLayer.Chart.DrawingType.FibonacciPriceExtension);
+        public override string Title => BusinessLayer.Utils.EnumExtensions.GetDescription(BusinessLayer.Chart.DrawingType.FibonacciPriceExtension);
 
         /// <summary>
         /// Constructs an instance
@@ -167,7 +167,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                             new Point(rightWithRay, bottom),
                             new Point(leftWithRay, bottom)
                         };
-                        FillArea(gr, prevLineStyle.FillAreaBrush, points1, clientRect);
+                        DrawingHelper.FillPolygon(gr, prevLineStyle.FillAreaBrush, points1, clientRect);
                     }
                 }
 

@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Human-readable name for the draw component.
         /// </summary>
-        public override string Title => BusinessLayer.EnumExtensions.GetDescription(BusinessLayer.Chart.DrawingType.FibonacciRetracement);
+        public override string Title => BusinessLayer.Utils.EnumExtensions.GetDescription(BusinessLayer.Chart.DrawingType.FibonacciRetracement);
 
         /// <summary>
         /// Constructs an instance
@@ -161,7 +161,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                             new Point(leftWithRay, bottom)
                         };
 
-                        FillArea(gr, prevLineStyle.FillAreaBrush, points1, clientRect);
+                        DrawingHelper.FillPolygon(gr, prevLineStyle.FillAreaBrush, points1, clientRect);
                     }
                 }
 

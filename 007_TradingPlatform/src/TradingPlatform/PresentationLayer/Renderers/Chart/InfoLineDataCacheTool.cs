@@ -89,7 +89,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 var settingsHolder = new SettingsHolder(settings);
                 // The solid-line switch is hidden because the renderer drives line style through
                 // Style.
-                if (settingsHolder.TryGetValue(nameof(Renderer.SolidLine), out var item))
+                if (settingsHolder.TryGetValue("SolidLine", out var item))
                 {
                     item.VisibilityMode = VisibilityMode.Hiden;
                 }

@@ -40,19 +40,19 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     item.VisibilityMode = VisibilityMode.Hiden;
                 }
-                if(settingsHolder.TryGetValue(nameof(LineColor2), out item))
+                if(settingsHolder.TryGetValue("LineColor2", out item))
                 {
                     item.VisibilityMode = VisibilityMode.Hiden;
                 }
-                if(settingsHolder.TryGetValue(nameof(LineStyle2), out item))
+                if(settingsHolder.TryGetValue("LineStyle2", out item))
                 {
                     item.VisibilityMode = VisibilityMode.Hiden;
                 }
-                if(settingsHolder.TryGetValue(nameof(LineAlignment), out item))
+                if(settingsHolder.TryGetValue("LineAlignment", out item))
                 {
                     item.VisibilityMode = VisibilityMode.Hiden;
                 }
-                if(settingsHolder.TryGetValue(nameof(LabelAlignment), out item))
+                if(settingsHolder.TryGetValue("LabelAlignment", out item))
                 {
                     item.VisibilityMode = VisibilityMode.Hiden;
                 }

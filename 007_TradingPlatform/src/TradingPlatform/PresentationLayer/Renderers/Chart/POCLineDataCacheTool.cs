@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>
     /// Will calculates volume chart object for specific range of data
     /// </summary>
-    public class POCLineDataCacheTool : HorizontalLineDataCacheTool
+    public partial class POCLineDataCacheTool : HorizontalLineDataCacheTool
     {
         #region Properties
 

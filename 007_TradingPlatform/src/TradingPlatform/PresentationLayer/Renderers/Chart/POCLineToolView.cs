@@ -255,7 +255,7 @@ public class POCLineToolView : HorizontalLineToolView
 			// Each default range is refreshed before comparing, so a relative range such as a
 			// rolling period matches the tool's current range. A match shows its name; otherwise
 			// the label shows the explicit from and to dates.
-			foreach (KeyValuePair<string, DateTimeRange> item in POCLineDataCacheTool.GetDefaultRanges())
+			foreach (KeyValuePair<string, DateTimeRange> item in POCLineDataCacheTool.GetTimeRanges())
 			{
 				item.Value.Update();
 				if (item.Value == pocDataCacheTool.Range)
@@ -287,7 +287,7 @@ public class POCLineToolView : HorizontalLineToolView
 		{
 			return new List<NativeMenuItem>();
 		}
-		return POCLineDataCacheTool.SupportedFields.Select(CreateFieldMenuItem).ToList();
+		return POCLineDataCacheTool.knownVolumeAnalysisFields.Select(CreateFieldMenuItem).ToList();
 	}
 
 	/// <summary>
@@ -300,7 +300,7 @@ public class POCLineToolView : HorizontalLineToolView
 			return new List<NativeMenuItem>();
 		}
 		List<NativeMenuItem> list = new List<NativeMenuItem>();
-		foreach (KeyValuePair<string, DateTimeRange> item in POCLineDataCacheTool.GetDefaultRanges())
+		foreach (KeyValuePair<string, DateTimeRange> item in POCLineDataCacheTool.GetTimeRanges())
 		{
 			list.Add(new NativeMenuItem
 			{
@@ -339,7 +339,7 @@ public class POCLineToolView : HorizontalLineToolView
 						},
 						Format = DatePickerPluginFormat.DateTime,
 						RangeSelector = pocDataCacheTool.Range,
-						Ranges = POCLineDataCacheTool.GetDefaultRanges()
+						Ranges = POCLineDataCacheTool.GetTimeRanges()
 					})
 				});
 			}
@@ -347,7 +347,7 @@ public class POCLineToolView : HorizontalLineToolView
 		Symbol symbol = chart.Model.Symbol;
 		// Quarterly contract menu. It offers the current quarter up to expiry, then four earlier
 		// three-month spans going back from three months before expiry, all set to New York time.
-		if (POCLineDataCacheTool.IsVolumeAnalysisContains(symbol))
+		if (POCLineDataCacheTool.IsQuarterlyFuture(symbol))
 		{
 			List<NativeMenuItem> list2 = new List<NativeMenuItem>();
 			DateTime dateTime = symbol.ExpirationDate.AddMonths(-3);

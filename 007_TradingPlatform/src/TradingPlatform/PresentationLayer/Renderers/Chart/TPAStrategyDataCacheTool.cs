@@ -564,7 +564,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // Strategies that are already Finished are left as they are. Removal runs on a
             // background task, so it can finish after the tool is gone.
-            if (tpaStrategy is not null && tpaStrategy.State != StrategyState.Finished)
+            if (tpaStrategy is not null && tpaStrategy.State != StrategyState.Stopped)
             {
                 Task.Factory.StartNew(RemoveTPA);
             }

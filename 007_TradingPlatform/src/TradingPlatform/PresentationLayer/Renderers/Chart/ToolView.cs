@@ -689,7 +689,7 @@ public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
 
   internal virtual void OnSelectionStateChanged(SelectionState state)
   {
-    this.dataCacheTool.OnSelectionStateChanged(this.ChartID, state);
+    this.dataCacheTool.OnSelectionStateChanged(this.ChartID, (DrawingSelectionState) state);
   }
 
   /// <summary>

@@ -1,0 +1,20 @@
+// Chart centre (h/chartD): the drawing the tool factory (DataCacheTool.Create) makes for DrawingType.GaleLines; absent from
+// the repository. It holds what every drawing holds (its two anchor points, line, symbol and settings) under its type.
+using TradingPlatform.BusinessLayer.Chart;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    internal class GaleLinesDataCacheTool : DataCacheTool
+    {
+        public override DrawingType Type => DrawingType.GaleLines;
+
+        public GaleLinesDataCacheTool()
+        {
+            InitPoints(2);
+        }
+
+        public override int MinPointsCount => 2;
+
+        public override int MaxPointsCount => 2;
+    }
+}

@@ -1,0 +1,20 @@
+// Chart centre (h/chartD): the drawing the tool factory (DataCacheTool.Create) makes for DrawingType.VolumeProfile; absent from
+// the repository. It holds what every drawing holds (its two anchor points, line, symbol and settings) under its type.
+using TradingPlatform.BusinessLayer.Chart;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Chart
+{
+    internal class VolumeProfileDataCacheTool : DataCacheTool
+    {
+        public override DrawingType Type => DrawingType.VolumeProfile;
+
+        public VolumeProfileDataCacheTool()
+        {
+            InitPoints(2);
+        }
+
+        public override int MinPointsCount => 2;
+
+        public override int MaxPointsCount => 2;
+    }
+}

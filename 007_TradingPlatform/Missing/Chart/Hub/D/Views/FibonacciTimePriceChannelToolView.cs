@@ -1,0 +1,19 @@
+// Chart centre (h/chartD): the view the tool factory (ToolView.Create) makes for DrawingType.FibonacciTimePriceChannel; absent from the
+// repository. It draws as every tool view does (the lines between its points, its points and selection) under the
+// drawing type's title.
+using TradingPlatform.BusinessLayer.Chart;
+using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.PresentationLayer.Renderers.Chart;
+
+namespace ExtendedToolViews
+{
+    internal class FibonacciTimePriceChannelToolView : ToolView
+    {
+        public FibonacciTimePriceChannelToolView(DataCacheTool dataCacheTool)
+            : base(dataCacheTool)
+        {
+        }
+
+        public override string Title => DrawingType.FibonacciTimePriceChannel.GetDescription();
+    }
+}
