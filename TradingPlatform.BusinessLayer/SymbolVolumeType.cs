@@ -23,4 +23,6 @@ public enum SymbolVolumeType
     // names 035's QUAREVIA vendor uses
     Lot = Volume,
     Currency = 4,
+    Unspecified = 400, // the POC line without a symbol: no volume type known (h/chartD)
+    Default = 401, // the custom profile before it takes its symbol's volume type (h/chartD)
 }

@@ -255,7 +255,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (!ww.ClientRectangle.Contains(screenPoints[0][0], screenPoints[0][1]) && !ww.ClientRectangle.Contains(screenPoints[1][0], screenPoints[1][1]))
                 return;
 
-            DrawGeneralLineWithRay(gr, ww, screenPoints[0][0], screenPoints[0][1], screenPoints[1][0], screenPoints[1][1]);
+            DrawGeneralLineWithRay(gr, ww, screenPoints[0][0], screenPoints[0][1], screenPoints[1][0], screenPoints[1][1], DrawingRayType.NoRay);
         }
     }
 }
