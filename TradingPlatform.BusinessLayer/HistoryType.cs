@@ -30,4 +30,6 @@ public enum HistoryType
     LastAndVolume = Last,
     MarketDepth = 9,
     BidAskAverage = Midpoint,
+    Depth = 9, // the alert lines' market-depth charts (h/chartD)
+    News = 10, // the alert lines' news charts (h/chartD)
 }

@@ -23,4 +23,5 @@ public enum SettingItemValueChangingBehavior
     OnNextEvent,
     Manual,
     Full,
+    Partially = 400, // the custom profile's settings: applied in part while editing (h/chartD)
 }

@@ -58,4 +58,5 @@ public enum SymbolType
     Mapping,
     // the chart's name (h/chartC): an option calendar spread strategy
     OptionCalendarSpreadStrategy = 140,
+    Margin = 400, // the POC line's margin symbols (h/chartD)
 }

@@ -26,4 +26,6 @@ public enum SymbolVolumeType
     // 046's time and sales: a symbol whose trades carry real volume (not ticks)
     TRUE_VOLUME = Volume,
     Unknown = 5, // the volume profile's fields for no particular symbol (h/chartA)
+    Unspecified = 400, // the POC line without a symbol: no volume type known (h/chartD)
+    Default = 401, // the custom profile before it takes its symbol's volume type (h/chartD)
 }

@@ -51,4 +51,7 @@ public enum VisibilityMode
     OnlyShow = VisibleInOnlyEditMode + 10,
     // the chart's per-window settings groups: kept in settings, their items not shown (h/chartC)
     HiddenChildNodes = HiddenInGUI,
+    CategoryOnly = 400, // the alert line's settings shown only in their category (h/chartD)
+    DisplayOnly = 401, // the Gann fan's settings shown, not edited (h/chartD)
+    Drawing = 402, // the text tool's settings shown while drawing (h/chartD)
 }

@@ -50,9 +50,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // While a point of a fillable tool is dragged, a preview is built from the live
                 // screen points. It is drawn only when the computed axis points differ from point
                 // 2 by more than 2 px.
-                if (Tool.MovingPoint >= 0 && dataCacheTool is FillableDataCacheTool && Tool.IsMovedAny)
+                if (movement.ActivePointIndex >= 0 && dataCacheTool is FillableDataCacheTool && movement.IsMoving)
                 {
-                    var previewPoints = CalculateEllipsePoints(ww, out var firstAxisPoint, out var secondAxisPoint, Tool.MovingPoint, false, false);
+                    var previewPoints = CalculateEllipsePoints(ww, out var firstAxisPoint, out var secondAxisPoint, movement.ActivePointIndex, false, false);
                     var firstAxisScreen = new Point((int)ww.PointsConverter.GetScreenX(firstAxisPoint[0]), (int)ww.PointsConverter.GetScreenY(firstAxisPoint[1]));
                     var secondAxisScreen = new Point((int)ww.PointsConverter.GetScreenX(secondAxisPoint[0]), (int)ww.PointsConverter.GetScreenY(secondAxisPoint[1]));
 
@@ -75,12 +75,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                             // so huge values are not passed to GDI+.
                             if (!(lastCurvePoints[0].X >= 999999999.9999999) && !(lastCurvePoints[0].Y >= 999999999.9999999) && !(lastCurvePoints[0].X <= -999999999.9999999) && !(lastCurvePoints[0].Y <= -999999999.9999999))
                             {
-                                DrawingHelpers.DrawingUtils.DrawLines(gr, pen, previewScreenPoints.ToArray(), ww.Rectangle);
+                                DrawingHelper.DrawLines(gr, pen, previewScreenPoints.ToArray(), ww.Rectangle);
 
                                 if (dataCacheTool is FillableDataCacheTool fillableTool && fillableTool.fill)
                                 {
                                     Brush fillBrush = fillableTool.FillBrush;
-                                    DrawingHelpers.DrawingUtils.FillPolygon(gr, fillBrush, previewScreenPoints.ToArray(), ww.Rectangle);
+                                    DrawingHelper.FillPolygon(gr, fillBrush, previewScreenPoints.ToArray(), ww.Rectangle);
                                 }
                             }
                         }
@@ -94,11 +94,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     if (!(lastCurvePoints[0].X >= 999999999.9999999) && !(lastCurvePoints[0].Y >= 999999999.9999999) && !(lastCurvePoints[0].X <= -999999999.9999999) && !(lastCurvePoints[0].Y <= -999999999.9999999))
                     {
-                        DrawingHelpers.DrawingUtils.DrawCurve(gr, dataCacheTool.Pen, curve, ww.Rectangle);
+                        DrawingHelper.DrawCurve(gr, dataCacheTool.Pen, curve, ww.Rectangle);
                         FillableDataCacheTool fillable = (FillableDataCacheTool) dataCacheTool;
                         if (fillable.fill)
                         {
-                            DrawingHelpers.DrawingUtils.FillClosedCurve(gr, fillable.FillBrush, curve, ww.Rectangle);
+                            DrawingHelper.FillClosedCurve(gr, fillable.FillBrush, curve, ww.Rectangle);
                         }
                     }
                 }
@@ -117,7 +117,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             base.ProcessMoveStart();
             // Points 0 and 1 define the major axis. Dragging either one keeps the saved minor
             // radius, so the ellipse does not collapse.
-            if (Tool.MovingPoint == 0 || Tool.MovingPoint == 1)
+            if (movement.ActivePointIndex == 0 || movement.ActivePointIndex == 1)
             {
                 this.isAxisPointMoving = true;
             }
@@ -301,7 +301,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (AllowSelection())
             {
                 PointF[] p = lastCurvePoints.ToArray();
-                DrawingHelpers.DrawingUtils.DrawCurve(gr, dataCacheTool.PenHalo, p, ww.Rectangle);
+                DrawingHelper.DrawCurve(gr, dataCacheTool.PenHalo, p, ww.Rectangle);
             }
         }
     }
