@@ -2,10 +2,6 @@ namespace TradingPlatform.BusinessLayer;
 
 public partial class DateTimeRange
 {
-    /// <summary>A range set later (046's time and sales sets its period range right after).</summary>
-    public DateTimeRange()
-    { }
-
     /// <summary>Makes this a range of the period back from now (Backward/Previous), the calendar period holding now
     /// (Current), or fixed at the period's current bounds (Custom).</summary>
     public void SetRange(Period period, DateTimeRangeType type)

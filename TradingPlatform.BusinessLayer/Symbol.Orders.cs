@@ -23,7 +23,7 @@ public enum NonFixedListDownload
     NonFixedList,
     DoNotDownload = Default, // the copy-trading panel's name (lct)
     // the option analytics' spot lookup: only a listed symbol
-    DontDownload,
+    DontDownload = 2,
 }
 
 public sealed partial class Core

@@ -4,9 +4,6 @@ namespace TradingPlatform.BusinessLayer;
 /// the history download step, and a price cut to its last digits.</summary>
 public partial class Symbol
 {
-    /// <summary>Whether the symbol's trades carry real volume or tick counts (from its message).</summary>
-    public SymbolVolumeType VolumeType { get; internal set; }
-
     /// <summary>How live trades and quotes count toward delta: the symbol's own way.</summary>
     public DeltaCalculationType GetDeltaCalculationTypeForQuotes() => this.DeltaCalculationType;
 

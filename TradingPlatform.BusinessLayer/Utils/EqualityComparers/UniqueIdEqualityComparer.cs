@@ -4,11 +4,6 @@ namespace TradingPlatform.BusinessLayer.Utils.EqualityComparers;
 public class UniqueIdEqualityComparer : IEqualityComparer<IUniqueID>
 {
     public bool Equals(IUniqueID x, IUniqueID y) => ReferenceEquals(x, y) || x != null && y != null && x.UniqueId == y.UniqueId;
-/// <summary>Items are equal when their unique ids are (alert monitors, copy-trading bots, trading signals, session
-/// assignments in 046's lists).</summary>
-public class UniqueIdEqualityComparer : IEqualityComparer<IUniqueID>
-{
-    public bool Equals(IUniqueID x, IUniqueID y) => ReferenceEquals(x, y) || (x != null && y != null && x.UniqueId == y.UniqueId);
 
     public int GetHashCode(IUniqueID obj) => obj?.UniqueId?.GetHashCode() ?? 0;
 }
