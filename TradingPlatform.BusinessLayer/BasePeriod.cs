@@ -11,4 +11,8 @@ public enum BasePeriod
     Week,
     Month,
     Year,
+    // the chart series' names (h/chartE): range bars, a session's bar, a custom (user-set) aggregation
+    Range = 100,
+    Session = 101,
+    Custom = 102,
 }

@@ -12,4 +12,7 @@ public enum BusinessObjectState
     Disconnected,
     // 046's Trading Simulator panel's name (h/sim)
     Active = Real,
+    // the chart renderers' names (h/chartE): a symbol of a live connection; one no longer served
+    Connected = Real,
+    Closed = Deleted,
 }

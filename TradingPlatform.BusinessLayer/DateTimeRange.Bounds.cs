@@ -18,6 +18,8 @@ public enum DateTimeRangeType
     LastTimeRange = Backward,
     BackInTime = Backward,
     CurrentTime = Current,
+    // the chart model's range "none": the last deals only, no period back (h/chartE)
+    LastDeals = 50,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

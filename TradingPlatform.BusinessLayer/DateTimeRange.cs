@@ -3,7 +3,7 @@ namespace TradingPlatform.BusinessLayer;
 /// <summary>How far back a history is loaded: a length given as a period.</summary>
 public partial class DateTimeRange
 {
-    public Period Period { get; }
+    public Period Period { get; private set; }
 
     public DateTimeRange(Period period)
     {

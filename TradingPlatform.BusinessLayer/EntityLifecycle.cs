@@ -13,4 +13,5 @@ public enum EntityLifecycle
     Removable,
     /// <summary>An entity about to be removed (its users let go of it).</summary>
     Removing,
+    New = Added, // the chart alerts' name (h/chartE)
 }

@@ -26,4 +26,5 @@ public enum HistoryType
     // 007's simulation controls' names (h/sim)
     Trades = Last,
     OpenInterest = 8,
+    AskBid = BidAsk, // the chart alerts' name (h/chartE)
 }

@@ -24,4 +24,5 @@ public enum LoggingLevel
     OrderFill,
     Strategy,
     Helpers,
+    UI, // the chart trading tools' messages to the user (h/chartE)
 }

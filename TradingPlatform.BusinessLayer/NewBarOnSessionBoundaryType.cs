@@ -5,4 +5,5 @@ public enum NewBarOnSessionBoundaryType
 {
     None,
     SessionBoundary,
+    OnSessionChange = SessionBoundary, // the chart model's name (h/chartE)
 }

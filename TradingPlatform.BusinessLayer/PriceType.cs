@@ -30,4 +30,6 @@ public enum PriceType
     /// <summary>The item's weight where it carries no volume (e.g. index or mark items).</summary>
     Weight,
     FundingRates = FundingRate,
+    // the chart series' name (h/chartE): volume in US dollars
+    VolumeUSD = 100,
 }

@@ -19,4 +19,5 @@ public enum RequestType
     SubscribeNews,
     // the name 035's QUAREVIA order types use
     NewOrder = PlaceOrder,
+    Place = PlaceOrder, // the chart trading tools' name (h/chartE)
 }

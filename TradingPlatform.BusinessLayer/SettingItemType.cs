@@ -14,4 +14,7 @@ public enum SettingItemType
     Alignment,
     /// <summary>046's order entry quick buttons.</summary>
     QuickButtons,
+    // the chart overlays' names (h/chartE)
+    Bool = Boolean,
+    Enum = Selector,
 }

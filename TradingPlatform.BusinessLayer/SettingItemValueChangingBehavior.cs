@@ -13,4 +13,5 @@ public enum SettingItemValueChangingBehavior
     // the chart files' names (h/charta)
     WithRecalculate = Immediately,
     ImmediatelyAfterEndEditOnly = OnLostFocus,
+    ApplyOnlyByAction = WithConfirmation, // the chart model's name: applied when the user confirms (h/chartE)
 }

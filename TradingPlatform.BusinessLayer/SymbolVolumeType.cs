@@ -23,4 +23,7 @@ public enum SymbolVolumeType
     // names 035's QUAREVIA vendor uses
     Lot = Volume,
     Currency = 4,
+    // the chart renderers' names (h/chartE): volume in the quote currency; the total of all volume kinds
+    Quote = Currency,
+    Total = 5,
 }

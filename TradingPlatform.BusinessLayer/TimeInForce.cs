@@ -37,4 +37,8 @@ public enum TimeInForce
     GoodTillCrossing = 104,
     // names 035's QUAREVIA vendor uses
     MOC = At_Close,
+    // the chart quick order entry's names (h/chartE): none chosen; the buy-minus/sell-plus conditions
+    Unknown = 200,
+    BuyMinus = 201,
+    SellPlus = 202,
 }

@@ -11,4 +11,5 @@ public enum TimeZoneType
     Venue,
     /// <summary>A zone the user picked from the system zones, given by its TimeZoneInfo.</summary>
     Custom,
+    UtcOffset = Ofset, // the chart model's name (h/chartE)
 }

@@ -15,4 +15,5 @@ public enum TradingOperationStatus
     Ok = Success,
     // 046's Trading Simulator panel's name (h/sim)
     Blocked = NotAllowed,
+    Forbidden = NotAllowed, // the chart quick order entry's name (h/chartE)
 }

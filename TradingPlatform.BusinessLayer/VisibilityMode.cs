@@ -39,4 +39,10 @@ public enum VisibilityMode
     All = ALL,
     // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
     HideAll = HiddenInGUI,
+    // the chart renderers' names (h/chartE): shown by default; hidden; shown only in the custom (full) settings form;
+    // shown only where the layout of the settings is edited
+    Default = Visible,
+    HideItem = Hidden,
+    CustomOnly = Advanced,
+    Layout = 50,
 }

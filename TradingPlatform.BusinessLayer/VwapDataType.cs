@@ -5,4 +5,5 @@ public enum VwapDataType
     Trades,
     VolumeBased,
     TimeBased,
+    FixedDate, // the chart VWAP from a fixed start (h/chartE)
 }

@@ -144,7 +144,7 @@ public class EvnorixChartBarSelectorRenderer : ChartBaseRenderer
     {
         // Only a left click inside the window's client area, with a coordinate converter present,
         // selects a bar while the overlay is visible and selection is allowed.
-        if (!Visible || !AllowBarSelection || e.Button != MouseButton.Left || e.Window == null ||
+        if (!Visible || !AllowBarSelection || e.Button != NativeMouseButtons.Left || e.Window == null ||
             e.Window.CoordinatesConverter == null || !e.Window.ClientRectangle.Contains(e.X, e.Y))
         {
             return base.ProcessMouseMove(e);

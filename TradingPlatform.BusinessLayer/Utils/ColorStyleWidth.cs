@@ -3,7 +3,7 @@ using System.Drawing;
 namespace TradingPlatform.BusinessLayer.Utils;
 
 /// <summary>A line's look: its colour, style and width in pixels.</summary>
-public class ColorStyleWidth : ICloneable
+public partial class ColorStyleWidth : ICloneable
 {
     public Color Color { get; set; }
     public LineStyle Style { get; set; }

@@ -133,7 +133,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Renderers { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Renderers.BarStatistics { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Renderers.ScaleRenderers { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Renderers.StyledRenderers { }
-namespace TradingPlatform.PresentationLayer.Renderers.Chart.Resources { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Screen { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Scripting { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.SessionHighLowsRenderers { }

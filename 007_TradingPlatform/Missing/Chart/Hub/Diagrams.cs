@@ -49,6 +49,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>Draws a diagram line as a filled area (the balance change renderers).</summary>
     public class DiagramSolidRenderer : DiagramLineRendererBase
     {
+        /// <summary>The brush the area under the line is filled with (h/chartE: the balance-change renderer sets it per piece).</summary>
+        protected System.Drawing.Brush solidPriceColorBrush;
+
         public DiagramSolidRenderer()
         {
             Docking = DockStyle.Fill;

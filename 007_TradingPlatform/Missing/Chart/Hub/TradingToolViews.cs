@@ -31,16 +31,43 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         public bool IsStopLoss { get; }
 
-        public IOrder Order => this.bracketOrder ?? this.parentOrder;
+        /// <summary>The pending order the bracket is attached to (null for a position's bracket order).</summary>
+        public IOrder Order => this.parentOrder;
 
-        public override string ID => (this.Order?.Id ?? string.Empty) + (this.IsStopLoss ? "_SL" : "_TP");
+        /// <summary>The SL/TP order of a position (null for a pending order's bracket).</summary>
+        public IOrder BracketOrder => this.bracketOrder;
+
+        /// <summary>The position a bracket order protects (looked up by its position id; null while it isn't there).</summary>
+        public Position Position
+        {
+            get
+            {
+                if (this.bracketOrder == null || string.IsNullOrEmpty(this.bracketOrder.PositionId))
+                    return null;
+                if (this.position == null || this.position.Id != this.bracketOrder.PositionId)
+                    this.position = System.Linq.Enumerable.FirstOrDefault(Core.Instance.Positions, p => p.Id == this.bracketOrder.PositionId);
+                return this.position;
+            }
+        }
+
+        private Position position;
+
+        public bool isSl => this.IsStopLoss;
+
+        /// <summary>The side of the bracket's order: a position's bracket order's own, else the side that closes the
+        /// pending order.</summary>
+        public Side Side => this.bracketOrder != null ? this.bracketOrder.Side : this.parentOrder?.Side != Side.Buy ? Side.Buy : Side.Sell;
+
+        public double TotalQuantity => this.bracketOrder != null ? this.bracketOrder.TotalQuantity : this.parentOrder?.TotalQuantity ?? 0;
+
+        public override string ID => ((this.bracketOrder ?? this.parentOrder)?.Id ?? string.Empty) + (this.IsStopLoss ? "_SL" : "_TP");
 
         /// <summary>A stop's trigger price, a limit's price.</summary>
         public override double Price
         {
             get
             {
-                var order = this.Order;
+                var order = this.bracketOrder ?? this.parentOrder;
                 if (order == null)
                     return double.NaN;
                 return this.IsStopLoss && !double.IsNaN(order.TriggerPrice) && order.TriggerPrice != 0 ? order.TriggerPrice : order.Price;

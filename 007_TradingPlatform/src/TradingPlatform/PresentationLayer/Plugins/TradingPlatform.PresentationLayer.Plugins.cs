@@ -9,7 +9,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.PresentationLayer;
 
-	public class Fonts
+	public partial class Fonts
 	{
 		public Fonts()
 		{

@@ -73,7 +73,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
 
             // With no chart model this falls back to Last, so only Last trades can trigger.
-            var history = this.chart?.Model?.Aggregation.GetHistoryType ?? HistoryType.Last;
+            var history = this.chart?.Model?.Aggregation.HistoryType ?? HistoryType.Last;
 
             // The price is taken from whichever series the chart is built on. Bid, OpenInterest
             // and AskBid charts all test against the bid, and a message that doesn't match the
@@ -126,7 +126,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                             }
 
                             Core.Instance.Alert(alertMessage, symbol.Name, symbol.Connection?.Name, null, alertMessageLocal);
-                            Application.Instance.SendCommand(new ApplicationCommandPlaySound() { SoundName = Utils.Sounds.Sound.DefaultAlert });
+                            Application.Instance.SendCommand(new ApplicationCommandPlaySound() { SoundName = BusinessLayer.Utils.Sounds.Sound.DefaultAlert });
                         }
                     }
                     catch (Exception exc)
@@ -175,7 +175,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     }
 
                     Core.Instance.Alert(alertMessage, alert.Symbol.Name, alert.Symbol.Connection?.Name, null, alertMessageLocal);
-                    Application.Instance.SendCommand(new ApplicationCommandPlaySound() { SoundName = Utils.Sounds.Sound.DefaultAlert });
+                    Application.Instance.SendCommand(new ApplicationCommandPlaySound() { SoundName = BusinessLayer.Utils.Sounds.Sound.DefaultAlert });
                 }
             }
 

@@ -248,7 +248,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // over the selection.
             if (advDrawParams.EvnorixChart.SelectionRenderer.Active && advDrawParams.EvnorixChart.SelectionRenderer.pressed)
                 return;
-            if (advDrawParams.EvnorixChart.chartMouseBehavior != null && advDrawParams.EvnorixChart.chartMouseBehavior.ShouldHideCrosshair(cursorPosition))
+            if (advDrawParams.EvnorixChart._chartDrawingSettingsToolbarRenderer != null && advDrawParams.EvnorixChart._chartDrawingSettingsToolbarRenderer.ShouldHideCrosshair(cursorPosition))
                 return;
 
             // Each optional renderer can veto cursor tracking; any one of them returning false

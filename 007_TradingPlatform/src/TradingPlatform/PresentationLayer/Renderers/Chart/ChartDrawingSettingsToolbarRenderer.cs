@@ -6,6 +6,7 @@ using System.Linq;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart.ToolbarToolTypes;
+using TradingPlatform.PresentationLayer.Plugins.ChartTools;
 using BusinessChart = TradingPlatform.BusinessLayer.Chart;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
@@ -259,7 +260,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // Starting a drag closes any open popup. The grab offset keeps the handle under the
             // cursor while moving.
-            if (e.Button == MouseNativeButtons.Left && this.dragHandleRect.Contains(e.Location))
+            if (e.Button == NativeMouseButtons.Left && this.dragHandleRect.Contains(e.Location))
             {
                 this.ToggleContextMenu();
                 this.isDragging = true;
@@ -267,7 +268,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return true;
             }
 
-            if (!Visible || e.Button != MouseNativeButtons.Left || HasNoActiveTool())
+            if (!Visible || e.Button != NativeMouseButtons.Left || HasNoActiveTool())
             {
                 return base.ProcessMouseDown(e);
             }
@@ -335,7 +336,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             isDragging = false;
             // Releases over a toolbar button are consumed, so the chart does not also handle the
             // click.
-            var result = IsRendererArea(e.Location) && Visible && e.Button == MouseNativeButtons.Left && hoveredButton != null && !HasNoActiveTool()
+            var result = IsRendererArea(e.Location) && Visible && e.Button == NativeMouseButtons.Left && hoveredButton != null && !HasNoActiveTool()
                 ? true
                 : base.ProcessMouseUp(e);
 

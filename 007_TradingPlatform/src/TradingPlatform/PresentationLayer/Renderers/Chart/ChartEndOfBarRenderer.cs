@@ -854,7 +854,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				// At most three types are offered, in the order market, limit, stop. Each is
 				// matched first by its well-known id and then by behavior, and must allow order
 				// usage.
-				List<OrderType> orderTypes = CurrentSymbol?.GetAlowedOrderTypes(OrderTypeUsage.Order);
+				List<OrderType> orderTypes = CurrentSymbol?.GetAlowedOrderTypes(OrderTypeUsage.Order)?.ToList();
 				symbolOrderTypes = new List<OrderType>();
 				OrderType marketOrderType = orderTypes?.FirstOrDefault((OrderType a) => a.Id == lng.Market && (a.Usage & OrderTypeUsage.Order) == OrderTypeUsage.Order);
 				if (marketOrderType == null)

@@ -11,6 +11,7 @@ using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Drawing;
 using static TradingPlatform.PresentationLayer.Plugins.Resources;
+using DrawingHelpers;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -460,7 +461,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     
                     if (item.Collapsed)
                     {
-                        DrawingExtensions.DrawZoneInternal(gr, item.Rectangle, 10, "<<", this.itemBodyBackgroundBrush, itemColorFill, null, false, 
+                        gr.DrawRoundedRectangle(item.Rectangle, 10, "<<", this.itemBodyBackgroundBrush, itemColorFill, null, false, 
                             Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
                         if (item == this.expandedItem)
                         {
@@ -525,7 +526,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         int buttonWidth = 75;
                         int itemHeight = 30;
                         
-                        DrawingExtensions.DrawZoneInternal(gr, item.Rectangle, 10, "<<", this.itemBodyBackgroundBrush, itemColorFill, null, false, 
+                        gr.DrawRoundedRectangle(item.Rectangle, 10, "<<", this.itemBodyBackgroundBrush, itemColorFill, null, false, 
                             Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
                         // The generalZone rectangle is both the background and the area that
                         // routes mouse moves and clicks to the panel's buttons instead of the
@@ -534,7 +535,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         item.generalZone.Rectangle.Y = itemYOffset;
                         item.generalZone.Rectangle.Width = yesNoButtonWidth * 2;
                         item.generalZone.Rectangle.Height = hasPosition ? itemHeight * 4 : itemHeight * 3;
-                        DrawingExtensions.DrawZoneInternal(gr, item.generalZone.Rectangle, 5, string.Empty, this.itemHeaderBackgroundBrush, Color.Yellow, 
+                        gr.DrawRoundedRectangle(item.generalZone.Rectangle, 5, string.Empty, this.itemHeaderBackgroundBrush, Color.Yellow, 
                             this.itemHeaderBackgroundPen, false, Utils.StringFormatCenterCenter, generalBodyMessageFont, false, false, 2);
 
                         item.HeaderZone.Rectangle.X = item.generalZone.Rectangle.X;
@@ -579,7 +580,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         // click area is the same shrunken rectangle.
                         item.YesZone.Rectangle.Inflate(-5, -5);
 
-                        DrawingExtensions.DrawZoneInternal(gr, item.YesZone.Rectangle, 4, string.Empty, 
+                        gr.DrawRoundedRectangle(item.YesZone.Rectangle, 4, string.Empty, 
                             item.CurrentHoveredZone == item.YesZone ? this.yesButtonHoverBrush : this.yesButtonFontBrush, Color.Yellow, 
                             item.CurrentHoveredZone == item.YesZone ? this.yesButtonHoverPen : this.yesButtonPen, false, Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
 
@@ -615,7 +616,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         item.NoZone.Rectangle.Height = itemHeight;
                         item.NoZone.Rectangle.Inflate(-5, -5);
 
-                        DrawingExtensions.DrawZoneInternal(gr, item.NoZone.Rectangle, 4, string.Empty, 
+                        gr.DrawRoundedRectangle(item.NoZone.Rectangle, 4, string.Empty, 
                             item.CurrentHoveredZone == item.NoZone ? this.noButtonHoverBrush : this.noButtonFontBrush, Color.Yellow, 
                             item.CurrentHoveredZone == item.NoZone ? this.noButtonHoverPen : this.noButtonPen, false, Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
 
@@ -657,7 +658,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.YesQntZone.Rectangle.Height = itemHeight;
                                     item.YesQntZone.Rectangle.Inflate(-4, -4);
 
-                                    DrawingExtensions.DrawZoneInternal(gr, item.YesQntZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
+                                    gr.DrawRoundedRectangle(item.YesQntZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
                                         Color.Yellow, this.itemBodyBackgroundPen, 
                                         false, Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
                                 }
@@ -675,7 +676,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.YesQntZone.Rectangle.Height = itemHeight;
                                     item.YesQntZone.Rectangle.Inflate(-4, -4);
 
-                                    DrawingExtensions.DrawZoneInternal(gr, item.YesQntZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
+                                    gr.DrawRoundedRectangle(item.YesQntZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
                                         Color.Yellow, isClosePositionButtonHovered ? this.yesButtonPen : this.itemBodyBackgroundPen, 
                                         false, Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
 
@@ -687,7 +688,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.YesCloseZone.Rectangle.Width = 20;
                                     item.YesCloseZone.Rectangle.Height = 20;
 
-                                    DrawingExtensions.DrawZoneInternal(gr, item.YesCloseZone.Rectangle, 4, "<<", this.itemBodyBackgroundBrush, 
+                                    gr.DrawRoundedRectangle(item.YesCloseZone.Rectangle, 4, "<<", this.itemBodyBackgroundBrush, 
                                         isClosePositionButtonHovered ? this.yesButtonFontBrush.Color : this.putItemMaskColor, null, 
                                         false, Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
 
@@ -700,7 +701,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.YesPnLZone.Rectangle.Height = itemHeight;
                                     item.YesPnLZone.Rectangle.Inflate(-4, -4);
                                     
-                                    DrawingExtensions.DrawZoneInternal(gr, item.YesPnLZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
+                                    gr.DrawRoundedRectangle(item.YesPnLZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
                                         Color.Yellow, this.itemBodyBackgroundPen,
                                         false, Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
 
@@ -720,7 +721,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.NoQntZone.Rectangle.Height = itemHeight;
                                     item.NoQntZone.Rectangle.Inflate(-4, -4);
 
-                                    DrawingExtensions.DrawZoneInternal(gr, item.NoQntZone.Rectangle, 4, string.Empty, 
+                                    gr.DrawRoundedRectangle(item.NoQntZone.Rectangle, 4, string.Empty, 
                                         this.itemBodyBackgroundBrush, Color.Yellow, this.itemBodyBackgroundPen,
                                         false, Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
                                 }
@@ -734,7 +735,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.NoQntZone.Rectangle.Height = itemHeight;
                                     item.NoQntZone.Rectangle.Inflate(-4, -4);
 
-                                    DrawingExtensions.DrawZoneInternal(gr, item.NoQntZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
+                                    gr.DrawRoundedRectangle(item.NoQntZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
                                         Color.Yellow, isClosePositionButtonHovered ? this.noButtonPen : this.itemBodyBackgroundPen, false, 
                                         Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
 
@@ -746,7 +747,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.NoCloseZone.Rectangle.Width = 20;
                                     item.NoCloseZone.Rectangle.Height = 20;
 
-                                    DrawingExtensions.DrawZoneInternal(gr, item.NoCloseZone.Rectangle, 4, "<<", this.itemBodyBackgroundBrush, 
+                                    gr.DrawRoundedRectangle(item.NoCloseZone.Rectangle, 4, "<<", this.itemBodyBackgroundBrush, 
                                         isClosePositionButtonHovered ? this.noButtonFontBrush.Color : this.putItemMaskColor, null, 
                                         false, Utils.StringFormatCenterCenter, Resources.Fonts.ChartIconsFont12, false, false, 2);
 
@@ -758,7 +759,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                                     item.NoPnLZone.Rectangle.Height = itemHeight;
                                     item.NoPnLZone.Rectangle.Inflate(-4, -4);
                                     
-                                    DrawingExtensions.DrawZoneInternal(gr, item.NoPnLZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
+                                    gr.DrawRoundedRectangle(item.NoPnLZone.Rectangle, 4, string.Empty, this.itemBodyBackgroundBrush, 
                                         Color.Yellow, this.itemBodyBackgroundPen, false, 
                                         Utils.StringFormatCenterCenter, this.generalBodyMessageFont, false, false, 2);
 

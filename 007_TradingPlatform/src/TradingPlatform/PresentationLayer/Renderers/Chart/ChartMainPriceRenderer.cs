@@ -301,7 +301,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;
 
             this.mouseIn = drawingParams.EvnorixChart.MouseIn;
-            if (drawingParams.EvnorixChart.chPoderoso != null && drawingParams.EvnorixChart.chPoderoso.ShouldHideCrosshair(drawingParams.CursorPosition))
+            if (drawingParams.EvnorixChart._chartDrawingSettingsToolbarRenderer != null && drawingParams.EvnorixChart._chartDrawingSettingsToolbarRenderer.ShouldHideCrosshair(drawingParams.CursorPosition))
                 this.mousePointerIsNotInData = true;
             else
                 this.mousePointerIsNotInData = false;
@@ -1019,7 +1019,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 // Only items tagged with a column type are drawn; subType and isReversal are
                 // shared across items and are overwritten by every successful lookup.
-                if (data.HistoryItem != null && data.HistoryItem.TryGetData(MitanoStrings.PF_BaseRenderer_KnownKeys_GetRevCnt(), ref subType))
+                if (data.HistoryItem != null && data.HistoryItem.TryGetData(MitanoStrings.PF_BaseRenderer_KnownKeys_GetRevCnt(), out subType))
                 {
                     // The mark count is the move in ticks over the box size, plus 1. Example: 12
                     // ticks with box 4 gives 4 marks. The integer division drops any remainder.
@@ -1037,7 +1037,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                             // The first mark of a reversal column is drawn in the opposite style
                             // and at the starting level.
-                            if (k == 0 && data.HistoryItem.TryGetData(MitanoStrings.PF_BaseRenderer_KnownKeys_GetIsReversal(), ref isReversal) && isReversal == true)
+                            if (k == 0 && data.HistoryItem.TryGetData(MitanoStrings.PF_BaseRenderer_KnownKeys_GetIsReversal(), out isReversal) && isReversal == true)
                             {
                                 this.DrawSingleCircle(gr, true, barsDownBorderColorPen, xScaleForWindow, (int)posX, realOpen);
                             }
@@ -1062,7 +1062,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                             int realOpen = (int)window.PointsConverter.GetScreenY(nextOpenTmp);
                             int realClose = (int)window.PointsConverter.GetScreenY(nextOpen);
 
-                            if (k == 0 && data.HistoryItem.TryGetData(MitanoStrings.PF_BaseRenderer_KnownKeys_GetIsReversal(), ref isReversal) && isReversal == true)
+                            if (k == 0 && data.HistoryItem.TryGetData(MitanoStrings.PF_BaseRenderer_KnownKeys_GetIsReversal(), out isReversal) && isReversal == true)
                             {
                                 this.DrawSingleCircle(gr, false, barsUpBorderColorPen, xScaleForWindow, (int)posX, realOpen);
                             }
@@ -1585,7 +1585,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                     foreach (var item in items)
                     {
-                        IComparable curValue = ((SelectItem)item.Key.Value).Value;
+                        IComparable curValue = (IComparable)((SelectItem)item.Key.Value).Value;
                         if (item.Key.Name == MitanoStrings.PF_LineSeriesRenderer_BRISCP_KnownProperty_GetValue() || items.Keys.FirstOrDefault(_ => _.Name == MitanoStrings.PF_LineSeriesRenderer_BRISCP_KnownProperty_GetValue()) == null)
                         {
                             HistoryAggregationTick agrTick = this.chart.Model.Aggregation as HistoryAggregationTick;

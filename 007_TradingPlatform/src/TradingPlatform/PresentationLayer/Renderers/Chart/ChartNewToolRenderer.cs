@@ -174,7 +174,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     if (this.ToolView != null && e.Window != null)
                     {
                         var vmr = ((ChartWindow)e.Window).GetRenderer<ChartMainPriceRenderer>();
-                        this.ToolView.HandleNewModification(e.Window as ChartWindow, -1, vmr?.Series as ChartCashItemSeries);
+                        this.ToolView.UpdateAdditionalPoints(e.Window as ChartWindow, -1, vmr?.Series as ChartCashItemSeries);
                     }
                     return true;
                 }
@@ -234,7 +234,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 if (_currentWindow != null && this.ToolView != null)
                 {
                     var mpr = _currentWindow.GetRenderer<ChartMainPriceRenderer>();
-                    this.ToolView.HandleNewModification(_currentWindow, -1, mpr?.Series as ChartCashItemSeries);
+                    this.ToolView.UpdateAdditionalPoints(_currentWindow, -1, mpr?.Series as ChartCashItemSeries);
                 }
             }
 

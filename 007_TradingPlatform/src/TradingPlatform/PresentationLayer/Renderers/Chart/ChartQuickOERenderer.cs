@@ -907,7 +907,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
             // minimum value allowed is one tick.
             VariableTick variableTick = CurrentSymbol!.FindVariableTick(Price);
             decimal tickSize = (decimal)variableTick.TickSize;
-            int precision = variableTick.Precision;
+            int precision = variableTick.Precision ?? CurrentSymbol.Precision;
             settingItemDouble.Minimum = (double)tickSize;
             settingItemDouble.Maximum = 2147483647.0;
             settingItemDouble.Increment = (double)tickSize;

@@ -147,7 +147,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         public override bool ProcessMouseDown(ChartMouseNativeEventArgs e)
         {
-            if (!this.Visible || e.Window == null || !e.Window.IsMainWindow || e.Button != NativeMouseButton.Left)
+            if (!this.Visible || e.Window == null || !e.Window.IsMainWindow || e.Button != NativeMouseButtons.Left)
             {
                 return false;
             }

@@ -34,7 +34,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         public override bool ProcessMouseDown(ChartMouseNativeEventArgs e)
         {
-            if (e.Button != NativeMouseButton.Left)
+            if (e.Button != NativeMouseButtons.Left)
             {
                 return base.ProcessMouseDown(e);
             }

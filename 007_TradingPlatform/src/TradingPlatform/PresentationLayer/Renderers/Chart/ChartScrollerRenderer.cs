@@ -176,7 +176,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 return false;
             }
-            if (e.Button != NativeMouseButton.Left)
+            if (e.Button != NativeMouseButtons.Left)
             {
                 return false;
             }

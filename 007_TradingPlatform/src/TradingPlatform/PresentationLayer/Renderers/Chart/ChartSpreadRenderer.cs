@@ -431,10 +431,10 @@ public class ChartSpreadRenderer : ChartBaseRenderer
         bool isTick = cashItemSeries.CashItem.historicalData.Aggregation is HistoryAggregationTick;
         // Every history type except Bid counts as non-basis here, so Ask, Last and Mark all put
         // the bid on top and the ask at the bottom. Only Bid history swaps the two.
-        bool isNonBasisHistoryType = cashItemSeries.CashItem.historicalData.Aggregation.GetHistoryType is not HistoryType.Bid;
+        bool isNonBasisHistoryType = cashItemSeries.CashItem.historicalData.Aggregation.HistoryType is not HistoryType.Bid;
         // Last and Mark history draw a single last/mark marker from GetSignedSpread. The other
         // types draw bid/ask markers.
-        bool isTradingBasedAggr = cashItemSeries.CashItem.historicalData.Aggregation.GetHistoryType is HistoryType.Last or HistoryType.Mark;
+        bool isTradingBasedAggr = cashItemSeries.CashItem.historicalData.Aggregation.HistoryType is HistoryType.Last or HistoryType.Mark;
 
         // These values stay at zero when the data type matches no case below. Zero therefore
         // reaches the NaN checks and the drawing code instead of NaN.
@@ -1211,7 +1211,7 @@ public class ChartSpreadRenderer : ChartBaseRenderer
     /// <returns>Current cursor position.</returns>
     protected virtual int GetCurrentBarXCoordinate(ChartWindow window, int leftMarkerLineX)
     {
-        ChartMainPriceRenderer.ProcessBarWidth(window, out int candleBodyWidth,  out var totalBodyWidth, withOffset: false);
+        ChartMainPriceRenderer.ProcessBarWidth(window, out int candleBodyWidth,  out var totalBodyWidth, clusterMode: false);
         // This steps back one total bar width from the given X and, for line-like chart types,
         // also half a candle body. For example, with X 784, total width 10 and body 6, a Line
         // chart gives 784 - 10 - 3 = 771, and a candle chart gives 774.
@@ -1239,7 +1239,7 @@ public class ChartSpreadRenderer : ChartBaseRenderer
     /// <param name="cashItemSeries">Cash item series.</param>
     /// <returns>Calculated value.</returns>
     private double GetSignedSpread(ref Symbol currentSymbol, ref ChartCashItemSeries cashItemSeries) =>
-        cashItemSeries.CashItem.historicalData.Aggregation.GetHistoryType is HistoryType.Mark ? currentSymbol.Mark : currentSymbol.Last;
+        cashItemSeries.CashItem.historicalData.Aggregation.HistoryType is HistoryType.Mark ? currentSymbol.Mark : currentSymbol.Last;
 
     /// <summary>
     /// Is price level relation?

@@ -2,7 +2,6 @@ using System;
 using System.Drawing;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.PresentationLayer.Renderers.Chart.Resources;
 using TradingPlatform.PresentationLayer.Renderers.Chart.TPO;
 
 

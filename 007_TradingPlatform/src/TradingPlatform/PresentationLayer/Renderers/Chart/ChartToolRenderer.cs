@@ -578,7 +578,7 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 		{
 			int x = e.Location.X;
 			int y = e.Location.Y;
-			if (chart.OverlayRenderer != null && chart.OverlayRenderer.IsRendererArea(e.Location))
+			if (chart._chartDrawingSettingsToolbarRenderer != null && chart._chartDrawingSettingsToolbarRenderer.IsRendererArea(e.Location))
 			{
 				return false;
 			}
@@ -727,7 +727,7 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 		for (int i = 0; i < selectedToolsList.Count; i++)
 		{
 			ToolView val = selectedToolsList[i];
-			if (val.IsSelectCheck(x, y, screenRect) || val.Selection.SelectedPointIndex != -1)
+			if (val.IsSelectCheck(x, y, screenRect) || val.Selection.CurrentIndex != -1)
 			{
 				return;
 			}
@@ -738,14 +738,14 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 		for (int num = tools.Count - 1; num >= 0; num--)
 		{
 			ToolView val2 = tools[num];
-			if (!val2.IsSelectCheck(x, y, screenRect) && val2.Selection.SelectedPointIndex == -1)
+			if (!val2.IsSelectCheck(x, y, screenRect) && val2.Selection.CurrentIndex == -1)
 			{
 				continue;
 			}
 			toolView = val2;
 			if (val2.Selection.CurrentState == SelectionState.Selected & addToSelection)
 			{
-				val2.Selection.Deselect();
+				val2.Selection.Clear();
 				val2.ProcessMoveFinish();
 				break;
 			}
@@ -768,7 +768,7 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 			ToolView val = tools[i];
 			if (val != tool && val.Selection.CurrentState == SelectionState.Selected)
 			{
-				val.Selection.Deselect();
+				val.Selection.Clear();
 				val.ProcessMoveFinish();
 			}
 		}
@@ -962,7 +962,7 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 			}
 			// A tool counts as hovered when the cursor is on it, when one of its points is held,
 			// or when its billet is hit.
-			if (!((e.Window != null && val.UpdateHover(x, y, e.Window.ClientRectangle) && val.IsSelectCheck(x, y, e.Window.ClientRectangle)) || val.Selection.SelectedPointIndex != -1 || val.BilletIsSelectCheck(x, y)))
+			if (!((e.Window != null && val.UpdateHover(x, y, e.Window.ClientRectangle) && val.IsSelectCheck(x, y, e.Window.ClientRectangle)) || val.Selection.CurrentIndex != -1 || val.BilletIsSelectCheck(x, y)))
 			{
 				continue;
 			}
@@ -1041,7 +1041,7 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 		}
 		foreach (ToolView tool in tools)
 		{
-			tool.Selection.Deselect();
+			tool.Selection.Clear();
 			int num = 0;
 			while (num < tool.screenPoints.Length)
 			{
@@ -1294,7 +1294,7 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 		};
 		if (hoverAndSelectedToolsList.Count == 1)
 		{
-			val = hoverTool.ExtendContextMenu(val);
+			val = hoverTool.BuildContextMenu(val);
 		}
 		return val;
 	}

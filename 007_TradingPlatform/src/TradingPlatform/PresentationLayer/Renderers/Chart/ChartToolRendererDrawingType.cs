@@ -6,6 +6,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum ChartToolRendererDrawingType
     {
         Background,
-        Foreground
+        Foreground,
+        BackgroundOver, // drawn over the background, under the bars (h/chartE)
     }
 }

@@ -14,13 +14,14 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using Utils = TradingPlatform.BusinessLayer.Utils;
+using DrawingHelpers;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 
 /// <summary>
 /// Trading Tools Renderer. Display orders and positions on chart and also allow user to interact with the trading.
 /// </summary>  
-public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccount, IChartTradingObjectsCache, IChartTradingToolsFontsProvider
+public sealed partial class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccount, IChartTradingObjectsCache, IChartTradingToolsFontsProvider
 {
     /// <summary>
     /// Offset constant for trade markers.
@@ -419,7 +420,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
             loadingInfoBackgroundRectangle.Y = window.ClientRectangle.Bottom - 29;
             loadingInfoBackgroundRectangle.Width = (int)gr.MeasureString(_loadingInfoText, loadingInfoFont).Width + 5;
             // Loading background.
-            RenderHelper.DrawRenderer.DrawMenu(gr, loadingInfoBackgroundRectangle, 9, string.Empty, loadingInfoBackgroundBrush, default(Color), null, false, null, loadingInfoFont, false, false, 2);
+            gr.DrawRoundedRectangle(loadingInfoBackgroundRectangle, 9, string.Empty, loadingInfoBackgroundBrush, default(Color), null, false, null, loadingInfoFont, false, false, 2);
             // Text padding.
             loadingInfoBackgroundRectangle.X += 5;
             gr.DrawString(_loadingInfoText, loadingInfoFont, loadingInfoTextBrush, loadingInfoBackgroundRectangle, infoStringFormat);
@@ -790,7 +791,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
             base.ProcessMouseMove(e);
             foreach (var tool in tools)
             {
-                tool.ProcessMouseMove(e);
+                tool.HandleMouseMove(e);
             }
 
             // Last cursor point, used by the preview.
@@ -1586,7 +1587,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
             }
         }
         // The hovered tool is refreshed with the menu event first.
-        HoverTool.ProcessMouseMove(chart.ImproveArgs(e));
+        HoverTool.HandleMouseMove(chart.ImproveArgs(e));
         // Built items.
         List<NativeMenuItem> menuItems = new List<NativeMenuItem>();
         if (HoverTool is PositionTradingToolView positionTool)
@@ -1652,11 +1653,11 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
             menuItems.Add(new ChangeToMarketChartCommand(order).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close));
             menuItems.Add(MakeModifyPriceToNativeMenuItem(order));
             menuItems.Add(MakeModifyQuantityToNativeMenuItem(order));
-            NativeMenuItem stepUpMenuItem = new StepOrderPriceChartCommand(order, 1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
+            NativeMenuItem stepUpMenuItem = new BreakEvenChartCommand(order, 1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
             // Step up label.
             stepUpMenuItem.Text = Strings.StepOrderPriceUp;
             menuItems.Add(stepUpMenuItem);
-            NativeMenuItem stepDownMenuItem = new StepOrderPriceChartCommand(order, -1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
+            NativeMenuItem stepDownMenuItem = new BreakEvenChartCommand(order, -1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
             // Step down label.
             stepDownMenuItem.Text = Strings.StepOrderPriceDown;
             menuItems.Add(stepDownMenuItem);
@@ -2125,7 +2126,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
                     // back so the stored hit rectangle matches the items exactly.
                     rectToPaint.Inflate(3, 3);
                     // Paints the badge background.
-                    RenderHelper.DrawRenderer.DrawMenu(gr, rectToPaint, 7, Strings.EmptySpace, GroupedSummInfoBackgroundBrush, Color.Empty, null, false, null, null, RectangleEdgeFilter.All, Point.Empty, 2, 0);
+                    gr.DrawRoundedRectangle(rectToPaint, 7, Strings.EmptySpace, GroupedSummInfoBackgroundBrush, Color.Empty, null, false, null, null, RectangleEdgeFilter.All, Point.Empty, 2, 0);
                     // Back to the hit size.
                     rectToPaint.Inflate(-3, -3);
                     // This rectangle is the click target that expands the group on mouse down. It
@@ -2549,7 +2550,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
         // Takes this item's measured layout.
         var tempQueue = pairStack.Dequeue();
         // A hovered badge uses the highlight border.
-        RenderHelper.DrawRenderer.DrawMenu(gr, tempQueue.backgroudInfoRectangle, 3, Strings.EmptySpace, GroupedSummInfoItemBackgroundBrush, Color.Empty, hover ? highlightedToolsBorderDrawPen : groupedToolsDrawPen, false, null, null, RectangleEdgeFilter.All, Point.Empty, 2, 0);
+        gr.DrawRoundedRectangle(tempQueue.backgroudInfoRectangle, 3, Strings.EmptySpace, GroupedSummInfoItemBackgroundBrush, Color.Empty, hover ? highlightedToolsBorderDrawPen : groupedToolsDrawPen, false, null, null, RectangleEdgeFilter.All, Point.Empty, 2, 0);
 
         // Item left edge.
         var backgroudPointloc = tempQueue.backgroudInfoRectangle.Left;
@@ -2809,7 +2810,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
     private NativeMenuItem MakeModifyPriceToNativeMenuItem(IOrder order)
     {
         // Price modify at plus one.
-        NativeMenuItem menuItem = new ModifyOrderPriceChartCommand(order, 1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
+        NativeMenuItem menuItem = new BreakEvenChartCommand(order, 1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
         menuItem.Text = Strings.ModifyOrderPrice;
         return menuItem;
     }
@@ -2819,7 +2820,7 @@ public sealed class ChartTradingToolsRenderer : ChartToolRenderer, ICurrentAccou
     private NativeMenuItem MakeModifyQuantityToNativeMenuItem(IOrder order)
     {
         // Command at minus one.
-        NativeMenuItem menuItem = new ModifyOrderPriceChartCommand(order, -1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
+        NativeMenuItem menuItem = new BreakEvenChartCommand(order, -1, Chart.SendingSource).ToNativeMenuItem(Chart.CommandProcessor, NativeMenuClickType.Close);
         menuItem.Text = Strings.ModifyOrderQuantity;
         return menuItem;
     }

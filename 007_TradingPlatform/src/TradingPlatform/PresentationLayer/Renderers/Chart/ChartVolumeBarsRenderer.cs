@@ -81,7 +81,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             set
             {
                 this.Unsubscribe();
-                this.Series = (ChartSeries)value;
+                this.Series = (ChartBaseSeries)value;
                 this.data = this.EvnorixChartSeries?.CashItem?.historicalData;
                 if (!this.Visible)
                     return;
@@ -202,7 +202,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.MovingAveragePeriod = 21;
             this.priceType = PriceType.Volume;
             this.VolumeHeightPercent = 30;
-            this.mALine = new Utils.ColorStyleWidth(Color.Blue, LineStyle.Solid, 1);
+            this.mALine = new BusinessLayer.Utils.ColorStyleWidth(Color.Blue, LineStyle.Solid, 1);
             this.mA = new Dictionary<int, double>();
         }
 
@@ -229,7 +229,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.noneSolidBrush = new SolidBrush(Color.FromArgb(50, Application.Instance.Themes.SelectedTheme.SellColor));
             this.VolumeBarFontColor = Application.Instance.Themes.SelectedTheme.ActiveTextColor;
             this.valueFont = Resources.Fonts.Regular1125F;
-            this.MovingAverageLine = new Utils.ColorStyleWidth(Application.Instance.Themes.SelectedTheme.AccentColor, LineStyle.Solid, 1);
+            this.MovingAverageLine = new BusinessLayer.Utils.ColorStyleWidth(Application.Instance.Themes.SelectedTheme.AccentColor, LineStyle.Solid, 1);
         }
 
         public override void Draw(Graphics gr, ChartWindow window, ChartWindowsContainerBase windowsContainer, object advParams = null)
@@ -722,7 +722,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     if (a.TryGetValue(nameof(this.MovingAverageLine), out item))
                     {
                         LineOptions val = (LineOptions)item.Value;
-                        Utils.ColorStyleWidth cs = new Utils.ColorStyleWidth(val.Color, val.LineStyle, val.Width);
+                        BusinessLayer.Utils.ColorStyleWidth cs = new BusinessLayer.Utils.ColorStyleWidth(val.Color, val.LineStyle, val.Width);
                         MovingAverageLine = cs;
                     }
                 }

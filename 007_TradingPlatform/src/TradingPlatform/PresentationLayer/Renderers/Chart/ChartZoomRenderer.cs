@@ -62,8 +62,8 @@ public class ChartZoomRenderer : ChartBaseRenderer
 		ThemeChanged(applyToTable: true);
 		// These instances are only read for Enabled when drawing; each click or wheel tick builds
 		// a fresh command.
-		this.zoomInCommand = new ZoomInChartCommand(this.chart, animated: false, toCursorPosition: false);
-		this.zoomOutCommand = new ZoomOutChartCommand(this.chart, animated: false, toCursorPosition: false);
+		this.zoomInCommand = new ZoomInChartCommand(this.chart, isMainStep: false, stickToCursor: false);
+		this.zoomOutCommand = new ZoomOutChartCommand(this.chart, isMainStep: false, stickToCursor: false);
 		this.scaleRendererSettings = timeScaleRendererSettings;
 	}
 
@@ -133,11 +133,11 @@ public class ChartZoomRenderer : ChartBaseRenderer
 			// either direction gives 0 and zooms out.
 			if (e.Delta / 120 > 0)
 			{
-				this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, animated: false, toCursorPosition: false));
+				this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, isMainStep: false, stickToCursor: false));
 			}
 			else
 			{
-				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, animated: false, toCursorPosition: false));
+				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: false, stickToCursor: false));
 			}
 			return true;
 		}
@@ -146,11 +146,11 @@ public class ChartZoomRenderer : ChartBaseRenderer
 		{
 			if (e.Delta / 120 > 0)
 			{
-				this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, animated: false, toCursorPosition: true));
+				this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, isMainStep: false, stickToCursor: true));
 			}
 			else
 			{
-				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, animated: false, toCursorPosition: true));
+				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: false, stickToCursor: true));
 			}
 			return true;
 		}
@@ -195,11 +195,11 @@ public class ChartZoomRenderer : ChartBaseRenderer
 	/// </summary>
 	private void ZoomIn()
 	{
-		this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, animated: true, toCursorPosition: false));
+		this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, isMainStep: true, stickToCursor: false));
 	}
 
 	private void ZoomOut()
 	{
-		this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, animated: true, toCursorPosition: false));
+		this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: true, stickToCursor: false));
 	}
 }

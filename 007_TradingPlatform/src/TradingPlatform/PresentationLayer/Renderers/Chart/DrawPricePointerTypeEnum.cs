@@ -12,6 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Overlay,
         VisualTrading,
 
-        LowPriority
+        LowPriority,
+        AlertTrackLevel, // an alert line's price marker (h/chartE)
     }
 }

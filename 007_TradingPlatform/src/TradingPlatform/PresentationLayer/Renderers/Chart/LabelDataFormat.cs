@@ -10,6 +10,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         CustomLabel, 
         CustomLabelAndValue,
         LabelAndCustomLabel,
-        LabelAndCustomLabelAndValue
+        LabelAndCustomLabelAndValue,
+        // the price levels' names (h/chartE): no label; the value only
+        None = 100,
+        Value = 101,
     }
 }

@@ -5,7 +5,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 /// <summary>
 /// Per-tool mouse drag state, kept between mouse events.
 /// </summary>
-public class Movement
+public partial class Movement
 {
     internal bool LineMoving;
     internal bool FirstPointActive;

@@ -59,7 +59,7 @@ public sealed class PlateIndicator : PlateBase
 
   protected override string getTextName()
   {
-    return this.PTLIndicator.VisualName;
+    return this.PTLIndicator.ShortName;
   }
 
   protected override string getTextValue(int lastMouseHoverBarIndex, int lineNumber,

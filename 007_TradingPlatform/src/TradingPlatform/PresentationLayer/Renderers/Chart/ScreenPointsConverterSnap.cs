@@ -65,14 +65,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return true;
 
             // second nearest bar in case we are in stretched ticks mode
-            if (idx + 1 < cashItem.historicalData.Count && idx < window.iBarShift)
+            if (idx + 1 < cashItem.historicalData.Count && idx < window.i1)
             {
                 CalcDelta(window, screenX, screenY, cashItem, pointsConverter, idx + 1, out resultDX, out resultDY, series);
                 if (Check(ref screenX, ref screenY, resultDX, resultDY))
                     return true;
             }
             // third nearest bar in case we are in stretched ticks mode
-            if (idx > 0 && idx > window.iBarShift - Math.Ceiling(window.fBarShift) + 1)
+            if (idx > 0 && idx > window.i1 - Math.Ceiling(window.LastBarMinPosition) + 1)
             {
                 CalcDelta(window, screenX, screenY, cashItem, pointsConverter, idx - 1, out resultDX, out resultDY, series);
                 if (Check(ref screenX, ref screenY, resultDX, resultDY))

@@ -7,6 +7,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         None, 
         Hovered, 
-        Selected
+        Selected,
+        NoSelected = None, // the tool renderer's name (h/chartE)
     }
 }

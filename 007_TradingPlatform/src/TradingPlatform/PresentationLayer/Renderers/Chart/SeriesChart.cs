@@ -76,7 +76,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 if (value == null || bottomTitle == null)
                     return;
-                bottomTitle.Title = value;
+                bottomTitle.Text = value;
             }
         }
 
@@ -87,7 +87,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 if (value == null || leftTitle == null)
                     return;
-                leftTitle.Title = value;
+                leftTitle.Text = value;
             }
         }
 

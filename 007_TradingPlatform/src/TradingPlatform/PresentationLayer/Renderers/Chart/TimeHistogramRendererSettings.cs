@@ -98,10 +98,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // are taken out of the delta group below.
                 var hideFields = new List<VolumeAnalysisField> { VolumeAnalysisField.Delta, VolumeAnalysisField.CumulativeDelta };
 
-                var volumeFields = VolumeProfileUtils.ToSelectItems(VolumeProfileUtils.VolumeGroup, default(SymbolVolumeType));
-                var tradeFields = VolumeProfileUtils.ToSelectItems(VolumeProfileUtils.TradeGroup, default(SymbolVolumeType));
-                var negativeDeltaFields = VolumeProfileUtils.ToSelectItems(hideFields, default(SymbolVolumeType));
-                var allWithoutNoneDelta = VolumeProfileUtils.ToSelectItems(VolumeProfileUtils.DeltaGroup.Except(hideFields).ToList(), default(SymbolVolumeType));
+                var volumeFields = VolumeProfileUtils.GetLocalizedItems(VolumeProfileUtils.VolumeGroup, default(SymbolVolumeType));
+                var tradeFields = VolumeProfileUtils.GetLocalizedItems(VolumeProfileUtils.TradeGroup, default(SymbolVolumeType));
+                var negativeDeltaFields = VolumeProfileUtils.GetLocalizedItems(hideFields, default(SymbolVolumeType));
+                var allWithoutNoneDelta = VolumeProfileUtils.GetLocalizedItems(VolumeProfileUtils.DeltaGroup.Except(hideFields).ToList(), default(SymbolVolumeType));
 
                 result.Add(new SettingItemSelectorLocalized(nameof(Field), new SelectItem(nameof(Field), (int)Field), fieldValues, 0)
                 {

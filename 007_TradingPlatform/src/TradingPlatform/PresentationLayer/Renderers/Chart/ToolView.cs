@@ -14,7 +14,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 /// dataCacheTool, tracks hover and selection through selection, and tracks dragging through
 /// movement. Subclasses override drawing, hit testing and the points derived from the main ones.
 /// </summary>
-public abstract class ToolView : ILocalizable, IDisposable, IThemeChanged
+public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChanged
 {
   /// <summary>
   /// Screen pixels, indexed like dataCacheTool.Points. Entry 0 of each pair is x and entry 1 is y.

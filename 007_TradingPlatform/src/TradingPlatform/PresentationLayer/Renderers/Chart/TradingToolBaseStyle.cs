@@ -633,7 +633,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 						PriceLineStyle = tpHighwayLineOptions.LineStyle;
 					}
 
-					if (dict.TryGetValue(UniqueId + nameof(BuyPriceLineColor), out item)
+					if (dict.TryGetValue(UniqueId + nameof(this.BuyPriceLineColor), out item)
 						&& item.Value is PairColor BuyPriceLineColor)
 					{
 						// this. is needed because the pattern variable has the same name as the

@@ -7,6 +7,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         Visible, 
         VisibleOnHover,
-        Hidden
+        Hidden,
+        // the style's selector names (h/chartE): always shown; shown at the left entry; shown with the volume
+        Always = Visible,
+        LeftEntry,
+        Volume,
     }
 }

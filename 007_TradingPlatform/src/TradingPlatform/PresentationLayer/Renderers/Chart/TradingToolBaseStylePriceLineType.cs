@@ -6,6 +6,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum TradingToolBaseStylePriceLineType
     {
         Right,
-        LeftRight
+        LeftRight,
+        // the styles' names (h/chartE): the whole width; the left part
+        Full = LeftRight,
+        Left,
     }
 }

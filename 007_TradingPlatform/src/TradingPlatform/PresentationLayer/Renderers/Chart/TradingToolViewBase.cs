@@ -21,7 +21,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>
     /// Base class for trading tool views.
     /// </summary>
-    public abstract class TradingToolViewBase : ToolView, IDisposable
+    public abstract partial class TradingToolViewBase : ToolView, IDisposable
     {
         /// <summary>
         /// Trading object controller for handling trading operations.

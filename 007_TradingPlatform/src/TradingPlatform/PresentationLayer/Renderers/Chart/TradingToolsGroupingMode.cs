@@ -9,6 +9,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         
         Offset,
         
-        OffsetWithOverlay
+        OffsetWithOverlay,
+        Off = None, // the renderer's name (h/chartE)
     }
 }

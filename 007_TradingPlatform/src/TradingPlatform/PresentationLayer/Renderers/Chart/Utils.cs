@@ -13,7 +13,7 @@ using LineStyle = TradingPlatform.BusinessLayer.LineStyle;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
-    public class Utils
+    public partial class Utils
     {
         #region Static booleans
 

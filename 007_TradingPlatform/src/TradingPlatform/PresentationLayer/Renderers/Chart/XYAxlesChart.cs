@@ -62,7 +62,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     return;
                 }
-                this.bottomTitle.Title = value;
+                this.bottomTitle.Text = value;
             }
         }
 
@@ -77,7 +77,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     return;
                 }
-                this.leftTitle.Title = value;
+                this.leftTitle.Text = value;
             }
         }
 

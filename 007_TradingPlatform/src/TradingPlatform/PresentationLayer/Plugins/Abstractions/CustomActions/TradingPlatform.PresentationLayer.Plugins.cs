@@ -1036,6 +1036,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         ChartWindows,
         None,
         SameSymbolCharts,
+        СhartDescendants, // (with a Cyrillic С, as the cross-hair renderer spells it) the chart's descendant charts (h/chartE)
     }
     [System.Reflection.Obfuscation(ApplyToMembers=true, Exclude=true)]
     public enum ChartDrawingType
