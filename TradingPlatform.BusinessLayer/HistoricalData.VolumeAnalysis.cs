@@ -51,6 +51,7 @@ public partial class HistoricalData
 
                 bars[i].VolumeAnalysisData = data;
                 progress.ReportBar(i);
+                this.HistoryItemVolumeAnalysisUpdated?.Invoke();
             }
         });
         return progress;

@@ -30,3 +30,32 @@ namespace TradingPlatform.BusinessLayer
         }
     }
 }
+
+namespace TradingPlatform.BusinessLayer
+{
+    public abstract partial class HistoryAggregation
+    {
+        /// <summary>The aggregation the vendor serves as it is (this one), or null where its history is built from
+        /// another: the vendor's metadata lists the aggregation's kind, and for time and tick bars its period and
+        /// history type (h/chartE: the chart model picks a history type the vendor serves).</summary>
+        public virtual HistoryAggregation GetAggregationToDirectDownload(HistoryMetadata metadata, ISessionsContainer sessionsContainer, NewBarOnSessionBoundaryType newBarOnSessionBoundary)
+        {
+            if (metadata == null || metadata.AllowedAggregations == null || !metadata.AllowedAggregations.Contains(this.Name))
+                return null;
+            if (this is HistoryAggregationTime)
+            {
+                var periods = metadata.AllowedPeriodsHistoryAggregationTime ?? System.Array.Empty<Period>();
+                var types = metadata.AllowedHistoryTypesHistoryAggregationTime ?? System.Array.Empty<HistoryType>();
+                if (periods.Length > 0 && !periods.Contains(this.GetPeriod) || types.Length > 0 && !types.Contains(this.HistoryType))
+                    return null;
+            }
+            else if (this is HistoryAggregationTick)
+            {
+                var types = metadata.AllowedHistoryTypesHistoryAggregationTick ?? System.Array.Empty<HistoryType>();
+                if (types.Length > 0 && !types.Contains(this.HistoryType))
+                    return null;
+            }
+            return this;
+        }
+    }
+}

@@ -29,6 +29,7 @@ public partial class OptionSerie : IMessageBuilder<MessageOptionSerie>
         this.ExchangeId = message.ExchangeId ?? underlier?.ExchangeId;
         this.Exchange = connection?.BusinessObjects.Exchanges.FirstOrDefault(e => e.Id == this.ExchangeId) ?? underlier?.Exchange;
         this.ExpirationDate = message.ExpirationDate;
+        this.SerieType = message.SerieType;
     }
 
     /// <summary>A series known by its id only (a symbol's).</summary>

@@ -3,7 +3,7 @@ using System.Drawing;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>What a chart hands an indicator to paint on: the graphics, the area and the window's index.</summary>
-public class PaintChartEventArgs : EventArgs
+public partial class PaintChartEventArgs : EventArgs
 {
     public Graphics Graphics { get; }
     public Rectangle Rectangle { get; }

@@ -12,7 +12,7 @@ public partial class SettingItemRelationVisibility : SettingItemRelation
     {
         this.RelationDelegate = p =>
         {
-            p.DependentItem.Visible = this.Matches(parentName, p.ChangedItem.Value);
+            p.DependentItem.Visible = this.Matches(parentName, p.ChangedItem.Value) != this.IsInverse;
             return true;
         };
     }

@@ -661,7 +661,7 @@ namespace DrawingHelpers
 			// Only Checked draws the glyph, in the state's check brush. It is drawn 4 pixels left
 			// of bounds.X.
 			case CheckState.Checked:
-				graphics.DrawString(g.qf.냎넄(), Fonts.IconsFont12, checkBrush, bounds.X - 4, bounds.Y);
+				graphics.DrawString(g.qf.냎넄(), Resources.Fonts.IconsFont12, checkBrush, bounds.X - 4, bounds.Y);
 				break;
 			}
 		}

@@ -1,9 +1,8 @@
 // Chart centre (h/chartE): small helpers the chart renderers call and no file defines: number formats built from a
-// decimals count (NDT), the culture numbers are shown in (CoreConstants), the localization category of balloon hints
+// decimals count (NDT), the localization category of balloon hints
 // (TranslationSource), the tools a click can select (IClickSelectableTool), and the spread renderer's marks-only
 // variant (it offers no line-to-current marker).
 using System.Drawing;
-using System.Globalization;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -14,11 +13,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         /// <summary>A literal part of a format or text, as it is.</summary>
         public static string I(string text) => text;
-    }
-
-    internal static class CoreConstants
-    {
-        public static CultureInfo CurrentCultureInfo => CultureInfo.CurrentCulture;
     }
 
     internal static class TranslationSource

@@ -13,7 +13,7 @@ using TradingPlatform.PresentationLayer.Renderers.LadderView;
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
     /// <summary>A working order's line (a stop at its trigger price, others at their price).</summary>
-    public class OrderTradingToolView : TradingToolViewBase
+    public class OrderTradingToolView : TradingToolViewBase, ITradingToolVisualGroupingSupport
     {
         protected readonly SlTpTradingToolStyle style;
         protected readonly BracketsTradingToolStyle bracketsStyle;
@@ -81,10 +81,34 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (double.IsNaN(price))
                 return;
             this.screenY = (int)ww.PointsConverter.GetScreenY(price);
-            var pen = this.Side == Side.Buy ? (this.HighlightRequired ? buyPen : buyPen50PercentOpacity) : (this.HighlightRequired ? sellPen : sellPen50PercentOpacity);
+            this.maxX = ww.ClientRectangle.Right;
+            var pen = this.PriceLinePen;
             if (pen != null)
-                gr.DrawLine(pen, ww.ClientRectangle.Left, this.screenY, ww.ClientRectangle.Right, this.screenY);
+                gr.DrawLine(pen, ww.ClientRectangle.Left, this.ShiftedYCoord ?? this.screenY, ww.ClientRectangle.Right, this.ShiftedYCoord ?? this.screenY);
         }
+
+        // the overlay's grouping of tools at near prices: a grouped tool is drawn at its shifted coordinate
+        private int maxX;
+
+        public int? ShiftedYCoord { get; set; }
+
+        public int OriginalYCoord => this.screenY;
+
+        public double OriginalPrice => this.Price;
+
+        public bool DrawPointer { get; set; } = true;
+
+        public int MaxX => this.maxX;
+
+        public int Heigth => BUTTON_SIZE;
+
+        public Pen PriceLinePen => this.Side == Side.Buy ? (this.HighlightRequired ? buyPen : buyPen50PercentOpacity) : (this.HighlightRequired ? sellPen : sellPen50PercentOpacity);
+
+        public bool TradeWasModified { get; set; }
+
+        public bool CollapsedByGroup { get; set; }
+
+        public bool InGroup { get; set; }
     }
 
     /// <summary>An open position's line at its open price.</summary>

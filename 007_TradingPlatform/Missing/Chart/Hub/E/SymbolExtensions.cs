@@ -1,6 +1,7 @@
-// Chart centre (h/chartE): a price as a chart shows it: the chart's custom tick size (when it uses one) may carry
-// more decimals than the symbol's precision. Written from the renderers' calls symbol.FormatPrice(price, chart model).
-using System;
+// Chart centre (h/chartE): a price as a chart shows it. The repository's Renderers/SymbolExtensions.cs holds this
+// form beside the DOM's, but stays out: its DOM form needs the scalper's DOMDataModelBase, which is not in the build.
+// Written from the chart renderers' calls: with the chart's custom tick size the price is rounded to that tick and
+// shown with its decimals; else the symbol's own format.
 using System.Globalization;
 using TradingPlatform.BusinessLayer;
 
@@ -12,8 +13,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             if (model == null || !model.UseCustomTickSize || double.IsNaN(price))
                 return symbol.FormatPrice(price);
-            int precision = Math.Max(symbol.Precision, model.CustomTickSizePrecision);
-            return price.ToString("F" + precision, CultureInfo.InvariantCulture);
+            price = symbol.RoundPriceToTickSize(price, model.CustomTickSize);
+            return price.ToString("F" + model.CustomTickSizePrecision, CultureInfo.InvariantCulture);
         }
     }
 }

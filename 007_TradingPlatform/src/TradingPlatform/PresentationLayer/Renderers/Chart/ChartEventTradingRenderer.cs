@@ -971,7 +971,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;
             }
 
-            string text = orderType?.GetConfirmMessage(requestParameters, new BusinessLayer.Utils.FormatSettings
+            string text = orderType?.GetConfirmMessage(requestParameters, new BusinessLayer.FormatSettings
             {
                 DisplayQuantityInLots = Application.Instance.NeedDisplayQuantityInLots(requestParameters.Symbol.SymbolType)
             });

@@ -422,7 +422,7 @@ public class ChartMvcModel : MvcModelBase<ModelDataType>, ICustomizable
     IHistoryAggregationHistoryTypeSupport aggregation = this.Aggregation as IHistoryAggregationHistoryTypeSupport;
     if (aggregation == null || this.Symbol == null || this.Symbol.State == BusinessObjectState.Fake)
       return;
-    HistoryMetadata historyMetadata = this.Symbol.GetHistoryMetadata();
+    HistoryMetadata historyMetadata = this.Symbol.HistoryMetadata;
     if (historyMetadata == null || this.Aggregation.GetAggregationToDirectDownload(historyMetadata, this.SessionsContainer, this.IsResetOnSessionBoundaryEnabled) != null)
       return;
     if (historyMetadata.AllowedHistoryTypesHistoryAggregationTime.Length != 0)
@@ -496,7 +496,7 @@ public class ChartMvcModel : MvcModelBase<ModelDataType>, ICustomizable
         intSettings.Add((SettingItem) settingItemDouble);
         List<SelectItem> selectItemList = new List<SelectItem>();
         selectItemList.Add(new SelectItem(OsLocalization.ChartCustomization.SettingItemText.DefaultTimeZone, string.Empty));
-        selectItemList.AddRange(((IEnumerable<System.TimeZoneInfo>) TimeZoneInfo.GetSystemTimeZones()).Select<System.TimeZoneInfo, TimeZone>((Func<System.TimeZoneInfo, TimeZone>) (x => new TimeZone(TimeZoneType.UtcOffset, x))).Select<TimeZone, SelectItem>((Func<TimeZone, SelectItem>) (x => new SelectItem(TimeZone.ShortName(x) + TimeZone.Cities(x), x.TimeZoneInfo.ToSerializedString()))).ToList<SelectItem>());
+        selectItemList.AddRange(((IEnumerable<System.TimeZoneInfo>) TimeZoneInfo.GetSystemTimeZones()).Select<System.TimeZoneInfo, TimeZone>((Func<System.TimeZoneInfo, TimeZone>) (x => new TimeZone(TimeZoneType.UtcOffset, x))).Select<TimeZone, SelectItem>((Func<TimeZone, SelectItem>) (x => new SelectItem(x.ShortName + TimeZone.Cities(x), x.TimeZoneInfo.ToSerializedString()))).ToList<SelectItem>());
         settings.Add((SettingItem) new SettingItemSelectorLocalized(OsLocalization.ChartCustomization.SettingItemName.TimeZone, selectItemList.FirstOrDefault<SelectItem>((Func<SelectItem, bool>) (a => this.timeZone == new TimeZone() && a.Value.ToString() == string.Empty || a.Value.ToString() == this.timeZone.TimeZoneInfo.ToSerializedString())), selectItemList, 0)
         {
             Text = loc._(OsLocalization.ChartCustomization.SettingItemText.TimeZone, (string) null, OsLocalization.ChartCustomization.SettingPage.PageInformation)

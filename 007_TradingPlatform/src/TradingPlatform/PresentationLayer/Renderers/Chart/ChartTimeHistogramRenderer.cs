@@ -516,7 +516,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             protected virtual string GetString(Symbol symbol, IFormattedValueProvider formattedValueProvider)
             {
-                return VolumeProfileUtils.GetString(Value, HistogramSettings.Field, symbol, formattedValueProvider);
+                return VolumeProfileUtils.GetSymbolVolumeDepth(Value, HistogramSettings.Field, symbol, formattedValueProvider);
             }
 
             protected virtual void DrawString(Graphics gr, string str, SizeF strSize)
@@ -602,7 +602,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 var brush = HistogramSettings.ColoringManager.GetBrush(TimeLeft.Ticks, positiveValue.Value, maxValue, 0);
                 gr.FillRectangle(brush, barRectangle.X, barRectangle.Y + negativeBarHeight, barRectangle.Width, positiveBarHeight);
 
-                var positiveString = VolumeProfileUtils.GetString(positiveValue.Value, PositiveField, symbol, formattedValueProvider);
+                var positiveString = VolumeProfileUtils.GetSymbolVolumeDepth(positiveValue.Value, PositiveField, symbol, formattedValueProvider);
                 var positiveStringSize = gr.MeasureString(positiveString, HistogramSettings.Font);
 
                 if (positiveStringSize.Width < barRectangle.Width)
@@ -636,7 +636,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 brush = HistogramSettings.ColoringManager.GetBrush(TimeLeft.Ticks, negativeValue.Value, negativeMaxValue, 1);
                 gr.FillRectangle(brush, this.barRectangle.X, this.barRectangle.Y, this.barRectangle.Width, negativeBarHeight);
 
-                var negativeString = VolumeProfileUtils.GetString(negativeValue.Value, NegativeField, symbol, formattedValueProvider);
+                var negativeString = VolumeProfileUtils.GetSymbolVolumeDepth(negativeValue.Value, NegativeField, symbol, formattedValueProvider);
                 var negativeStringSize = gr.MeasureString(negativeString, HistogramSettings.Font);
 
                 if (negativeStringSize.Width < barRectangle.Width)

@@ -71,7 +71,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 try
                 {
                     string timeToNext = series.CashItem.GetTimeToNext();
-                    if (!String.IsNullOrEmpty(timeToNext))
+                    if (!string.IsNullOrEmpty(timeToNext))
                     {
                         var rect = window.ClientRectangle;
                         gr.SetClip(rect);

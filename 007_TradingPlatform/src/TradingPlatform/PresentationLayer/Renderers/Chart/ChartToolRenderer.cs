@@ -13,7 +13,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 
-public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandle, ILifeless
+public partial class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandle, ILifeless
 {
 	private IModifierKeys modifierKeys;
 
@@ -473,7 +473,7 @@ public class ChartToolRenderer : ChartBaseRenderer, ICurrentSymbol, ISnapToCandl
 
 	private bool IsNewToolRendererArea(IChartWindow window, Point location)
 	{
-		return newToolRenderer != null && newToolRenderer.IsInActiveArea(window, location);
+		return newToolRenderer != null && newToolRenderer.IsToolActiveInWindow(window, location);
 	}
 
 	private bool IsNewToolRendererArea(ChartMouseNativeEventArgs e)

@@ -63,7 +63,7 @@ public class ChartZoomRenderer : ChartBaseRenderer
 		// These instances are only read for Enabled when drawing; each click or wheel tick builds
 		// a fresh command.
 		this.zoomInCommand = new ZoomInChartCommand(this.chart, isMainStep: false, stickToCursor: false);
-		this.zoomOutCommand = new ZoomOutChartCommand(this.chart, isMainStep: false, stickToCursor: false);
+		this.zoomOutCommand = new ZoomOutChartCommand(this.chart, isMainStep: false, sticktoCurstor: false);
 		this.scaleRendererSettings = timeScaleRendererSettings;
 	}
 
@@ -137,7 +137,7 @@ public class ChartZoomRenderer : ChartBaseRenderer
 			}
 			else
 			{
-				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: false, stickToCursor: false));
+				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: false, sticktoCurstor: false));
 			}
 			return true;
 		}
@@ -150,7 +150,7 @@ public class ChartZoomRenderer : ChartBaseRenderer
 			}
 			else
 			{
-				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: false, stickToCursor: true));
+				this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: false, sticktoCurstor: true));
 			}
 			return true;
 		}
@@ -200,6 +200,6 @@ public class ChartZoomRenderer : ChartBaseRenderer
 
 	private void ZoomOut()
 	{
-		this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: true, stickToCursor: false));
+		this.commandProcessor?.ExecuteCommand(new ZoomOutChartCommand(this.chart, isMainStep: true, sticktoCurstor: false));
 	}
 }

@@ -258,7 +258,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // Here the series value is treated as the X coordinate, so visibility is tested
             // against the X range rather than by index.
-            double x = serie.GetValue(i);
+            double x = serie.GetValue(i, 0);
             return FminFloatX <= x && x <= FmaxFloatX;
         }
     }

@@ -308,7 +308,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public ChartTradingToolsRendererPnlType PnLType
         {
             get => pnlType;
-            private set => pnlType = value;
+            internal set => pnlType = value;
         }
 
         private IChartTradingToolsFontsProvider fontsProvider;

@@ -98,7 +98,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 _xPrecision = value;
                 // The format goes to both crosshair and scale settings so axis labels and
                 // crosshair text show the same number of digits.
-                _xPrecisionStringFormat = FormatStringGenerator.GetFormatWithPrecision(_xPrecision, CoreConstants.CurrentCultureInfo);
+                _xPrecisionStringFormat = FormatStringGenerator.GetFormatWithPrecision(_xPrecision);
 
                 if (crosshair != null)
                 {
@@ -126,7 +126,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     return;
                 }
                _yPrecision = value;
-               _yPrecisionStringFormat = FormatStringGenerator.GetFormatWithPrecision(_yPrecision, CoreConstants.CurrentCultureInfo);
+               _yPrecisionStringFormat = FormatStringGenerator.GetFormatWithPrecision(_yPrecision);
 
                if (crosshair != null)
                {

@@ -131,8 +131,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 			// An active state button or an open context menu takes the accent fill and the active
 			// text colour; hover alone only changes the fill.
-			bool isStateButtonActive = this is 너.너냨 e1 && e1.State;
-			bool isExpandedContextMenu = this is 너.너넆 c1 && c1.IsContextMenuExpanded;
+			bool isStateButtonActive = this is IStateToolButton e1 && e1.State;
+			bool isExpandedContextMenu = this is DropDownToolButton c1 && c1.IsContextMenuExpanded;
 
 			SolidBrush bkBrush = null;
 			if (isStateButtonActive || isExpandedContextMenu)

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>The kind of an option expiration (h/chartE: the chart's event trading takes the latest standard one);
+/// a vendor that tells no kind lists standard series.</summary>
+public enum OptionSerieType
+{
+    Standard,
+}
