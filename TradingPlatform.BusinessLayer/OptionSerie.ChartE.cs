@@ -14,6 +14,13 @@ namespace TradingPlatform.BusinessLayer
             var connection = parameters == null ? null : this.Connections.Connected.FirstOrDefault(c => c.Id == parameters.ConnectionId);
             return connection?.GetOptionSeries(parameters) ?? new List<OptionSerie>();
         }
+
+        /// <summary>The options (strikes) the request names, from the connection it names.</summary>
+        public IList<Symbol> GetStrikes(GetStrikesRequestParameters parameters)
+        {
+            var connection = parameters == null ? null : this.Connections.Connected.FirstOrDefault(c => c.Id == parameters.ConnectionId);
+            return connection?.GetStrikes(parameters) ?? new List<Symbol>();
+        }
     }
 }
 

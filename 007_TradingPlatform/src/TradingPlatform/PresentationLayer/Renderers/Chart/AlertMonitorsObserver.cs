@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 /// Keeps one global alert horizontal-line drawing per price alert monitor, created, updated and
 /// removed as alerts change.
 /// </summary>
-public class AlertMonitorsObserver
+public partial class AlertMonitorsObserver
 {
     /// <summary>
     /// Subscribes before building lines for existing alerts; CreateTool skips any alert that

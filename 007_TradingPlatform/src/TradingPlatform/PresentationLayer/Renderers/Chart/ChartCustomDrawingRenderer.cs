@@ -61,7 +61,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             try
             {
                     var clipBounds = window.ClientRectangle;
-                    PaintChartEventArgs args = new PaintChartEventArgs(gr, clipBounds, _chart.lastMouseMoveArgs?.Location ?? Point.Empty, window.WindowNumber);
+                    BusinessLayer.PaintChartEventArgs args = new BusinessLayer.PaintChartEventArgs(gr, clipBounds, _chart.lastMouseMoveArgs?.Location ?? Point.Empty, window.WindowNumber);
                     if ((int)chartToolDrawingType == (int)ChartToolRendererDrawingType.Background && window.IsMainWindow)
                         args.DrawBackground = true;
                     else

@@ -513,7 +513,7 @@ public class ChartMvcModel : MvcModelBase<ModelDataType>, ICustomizable
           selectItem,
           assignedByInstrumentItem
         };
-        selectItemList1.AddRange(Core.Instance.CustomSessions.Select<CustomSessionsContainer, SelectItem>((Func<CustomSessionsContainer, SelectItem>) (x => new SelectItem(x.Name, x.Id))));
+        selectItemList1.AddRange(Core.Instance.CustomSessions.OfType<CustomSessionsContainer>().Select<CustomSessionsContainer, SelectItem>((Func<CustomSessionsContainer, SelectItem>) (x => new SelectItem(x.Name, x.Id))));
         ISessionsContainer containerResult = this.SessionsContainer;
           string containerId;
           switch (containerResult)

@@ -223,7 +223,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             windowsContainer.mainWindow = mainWindow;
             windowsContainer.Windows.Add(mainWindow);
 
-            windowsContainer.zoomRenderer = new ChartZoomRenderer(this, new 넎.넎냶(), ModifierKeys, timeScaleRendererSettings) { Visible = true };
+            windowsContainer.zoomRenderer = new ChartZoomRenderer(this, new Commands.ChartCommandProcessor(), ModifierKeys, timeScaleRendererSettings) { Visible = true };
 
             var scrollerRenderer = windowsContainer.scrollerRenderer = ChartScrollerRendererFactory(this, ModifierKeys);
             scrollerRenderer.Visible = true;

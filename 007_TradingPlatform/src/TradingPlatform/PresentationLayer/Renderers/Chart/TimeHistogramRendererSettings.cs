@@ -171,7 +171,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
         }
 
-        public IList<SettingItem> GetLocalizedSettings(SymbolVolumeType volumeType, bool includeOI)
+        public IList<SettingItem> GetLocalizedSettings(SymbolVolumeType volumeType, bool includeOI = false)
         {
             var settings = this.Settings;
 
