@@ -330,7 +330,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.PriceScaleRenderer.Window = this.Window;
             this.CashItemSeriesSettings = new ChartCashItemSeriesSettings(chart.Model);
             this.HistoryType = historyType;
-            this.ColorScheme = ChartOverlayColorSchemeProvider.GetForChart(this.Chart);
+            this.ColorScheme = OverlayColors.OverlayColorSchemes.GetNextColorScheme(this.Chart);
             this.syncRoot = new object();
         }
 
