@@ -17,4 +17,7 @@ public enum BusinessObjectState
     // the chart's names (h/chartC): a symbol complete with its own data; a removed object
     Complete = 5,
     Removed = Deleted,
+    // the chart renderers' names (h/chartE): a symbol of a live connection; one no longer served
+    Connected = Real,
+    Closed = Deleted,
 }

@@ -24,6 +24,8 @@ public enum DateTimeRangeType
     // the copy-trading panel's logs ranges (lct): the calendar period holding now; a period back from now
     Relative = Current,
     Absolute = Backward,
+    // the chart model's range "none": the last deals only, no period back (h/chartE)
+    LastDeals = 50,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

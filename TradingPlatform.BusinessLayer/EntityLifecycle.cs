@@ -16,4 +16,5 @@ public enum EntityLifecycle
     // the alerts manager's names (046, h/misc)
     New = Added,
     Delete = Removed,
+    New = Added, // the chart alerts' name (h/chartE)
 }

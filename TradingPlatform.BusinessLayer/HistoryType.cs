@@ -32,4 +32,5 @@ public enum HistoryType
     BidAskAverage = Midpoint,
     Depth = 9, // the alert lines' market-depth charts (h/chartD)
     News = 10, // the alert lines' news charts (h/chartD)
+    AskBid = BidAsk, // the chart alerts' name (h/chartE)
 }

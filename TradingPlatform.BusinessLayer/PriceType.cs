@@ -33,4 +33,6 @@ public enum PriceType
     ChartPrice = 400, // the alert lines: the price the chart shows (h/chartD)
     StartPrice = 401, // the alert lines: the price at the line's start (h/chartD)
     MidPoint = 402, // the alert lines: the bid/ask midpoint (h/chartD)
+    // the chart series' name (h/chartE): volume in US dollars
+    VolumeUSD = 100,
 }

@@ -24,4 +24,5 @@ public enum SettingItemValueChangingBehavior
     Manual,
     Full,
     Partially = 400, // the custom profile's settings: applied in part while editing (h/chartD)
+    ApplyOnlyByAction = WithConfirmation, // the chart model's name: applied when the user confirms (h/chartE)
 }

@@ -28,4 +28,7 @@ public enum SymbolVolumeType
     Unknown = 5, // the volume profile's fields for no particular symbol (h/chartA)
     Unspecified = 400, // the POC line without a symbol: no volume type known (h/chartD)
     Default = 401, // the custom profile before it takes its symbol's volume type (h/chartD)
+    // the chart renderers' names (h/chartE): volume in the quote currency; the total of all volume kinds
+    Quote = Currency,
+    Total = 5,
 }

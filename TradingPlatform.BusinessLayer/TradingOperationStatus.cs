@@ -16,4 +16,5 @@ public enum TradingOperationStatus
     // 046's Trading Simulator panel's name (h/sim)
     Blocked = NotAllowed,
     Deny = NotAllowed, // the chart's name (h/chartC)
+    Forbidden = NotAllowed, // the chart quick order entry's name (h/chartE)
 }

@@ -54,4 +54,10 @@ public enum VisibilityMode
     CategoryOnly = 400, // the alert line's settings shown only in their category (h/chartD)
     DisplayOnly = 401, // the Gann fan's settings shown, not edited (h/chartD)
     Drawing = 402, // the text tool's settings shown while drawing (h/chartD)
+    // the chart renderers' names (h/chartE): shown by default; hidden; shown only in the custom (full) settings form;
+    // shown only where the layout of the settings is edited
+    Default = Visible,
+    HideItem = Hidden,
+    CustomOnly = Advanced,
+    Layout = 50,
 }

@@ -8,4 +8,5 @@ public enum VwapDataType
     // the VWAP settings' names (h/chartA)
     Tick,
     FromChartWindow,
+    FixedDate, // the chart VWAP from a fixed start (h/chartE)
 }

@@ -76,7 +76,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 if (value == null || bottomTitle == null)
                     return;
-                bottomTitle.Title = value;
+                bottomTitle.Text = value;
             }
         }
 
@@ -87,7 +87,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 if (value == null || leftTitle == null)
                     return;
-                leftTitle.Title = value;
+                leftTitle.Text = value;
             }
         }
 
@@ -223,7 +223,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             windowsContainer.mainWindow = mainWindow;
             windowsContainer.Windows.Add(mainWindow);
 
-            windowsContainer.zoomRenderer = new ChartZoomRenderer(this, new 넎.넎냶(), ModifierKeys, timeScaleRendererSettings) { Visible = true };
+            windowsContainer.zoomRenderer = new ChartZoomRenderer(this, new Commands.ChartCommandProcessor(), ModifierKeys, timeScaleRendererSettings) { Visible = true };
 
             var scrollerRenderer = windowsContainer.scrollerRenderer = ChartScrollerRendererFactory(this, ModifierKeys);
             scrollerRenderer.Visible = true;
