@@ -16,5 +16,4 @@ public enum EntityLifecycle
     // the alerts manager's names (046, h/misc)
     New = Added,
     Delete = Removed,
-    New = Added, // the chart alerts' name (h/chartE)
 }

@@ -30,5 +30,5 @@ public enum SymbolVolumeType
     Default = 401, // the custom profile before it takes its symbol's volume type (h/chartD)
     // the chart renderers' names (h/chartE): volume in the quote currency; the total of all volume kinds
     Quote = Currency,
-    Total = 5,
+    Total = 6,
 }

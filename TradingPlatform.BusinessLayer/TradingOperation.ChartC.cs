@@ -6,13 +6,6 @@ namespace TradingPlatform.BusinessLayer
         public static TradingOperation Create { get; } = new(nameof(Create));
     }
 
-    public sealed partial class RulesManager
-    {
-        /// <summary>Whether the operation is allowed for the account and symbol (the rule named after the operation).</summary>
-        public RuleCheckResult IsAllowed(TradingOperation operation, Account account, Symbol symbol) =>
-            this.IsAllowed(operation?.Name ?? nameof(TradingOperation.None), account, symbol);
-    }
-
     /// <summary>The names of the trading rules the chart asks about.</summary>
     public static class TradingRulesHelper
     {

@@ -56,7 +56,6 @@ public enum VisibilityMode
     Drawing = 402, // the text tool's settings shown while drawing (h/chartD)
     // the chart renderers' names (h/chartE): shown by default; hidden; shown only in the custom (full) settings form;
     // shown only where the layout of the settings is edited
-    Default = Visible,
     HideItem = Hidden,
     CustomOnly = Advanced,
     Layout = 50,

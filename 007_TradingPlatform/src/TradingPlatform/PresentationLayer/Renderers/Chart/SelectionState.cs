@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         None, 
         Hovered, 
         Selected,
-        Created
+        Created,
         NoSelected = None, // the tool renderer's name (h/chartE)
     }
 }
