@@ -6,5 +6,13 @@ public static class TimeInForceExtensions
     public static string Format(this TimeInForce timeInForce, DateTime expirationTime)
         => timeInForce == TimeInForce.GTD
             ? $"GTD {expirationTime.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)}"
-            : timeInForce.ToString();
+            : timeInForce switch
+            {
+                // the enum holds other names for these values too, and ToString may give any of them
+                TimeInForce.Day => nameof(TimeInForce.Day),
+                TimeInForce.GTC => nameof(TimeInForce.GTC),
+                TimeInForce.IOC => nameof(TimeInForce.IOC),
+                TimeInForce.FOK => nameof(TimeInForce.FOK),
+                _ => timeInForce.ToString()
+            };
 }

@@ -9,6 +9,10 @@ public class EventLogPanelTests
     public void A_core_trading_log_event_is_shown_as_a_row()
     {
         var panel = TablePanelHost.Open<EventLogPanel.EventLogPanel>("EventLogPanel");
+        // the panel refills its table from the log's history on a task (clearing it first): an event logged before that
+        // ends could be cleared away, so the test waits for it
+        SpinWait.SpinUntil(() => panel.Table.SuspendDrawing, 1000);
+        Assert.True(SpinWait.SpinUntil(() => !panel.Table.SuspendDrawing, 5000));
 
         Core.Instance.Loggers.Log("order placed: panel-test", LoggingLevel.Trading, "conn-1");
 
