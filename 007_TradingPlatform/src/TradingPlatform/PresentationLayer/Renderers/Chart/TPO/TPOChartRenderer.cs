@@ -1673,7 +1673,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
         if (this.TPOChartSettings.ShowOpenMarkers)
         {
-            if (this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.None || this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.MarkerOutside)
+            if (this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.Marker || this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.MarkerOutside)
             {
                 if (type.HasFlag(TPOChartLetterType.OpenOfProfile))
                 {
@@ -1699,7 +1699,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
         if (this.TPOChartSettings.ShowCloseMarkers)
         {
-            if (this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.None || this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.MarkerOutside)
+            if (this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.Marker || this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.MarkerOutside)
             {
                 if (type.HasFlag(TPOChartLetterType.CloseOfProfile))
                 {
@@ -1722,7 +1722,7 @@ public class TPOChartRenderer : ChartBaseRenderer
         }
 
         // Each bar marker: a strip at the bottom of the cell, 4 pixels high (2 pixels for small cells).
-        if (this.TPOChartSettings.EachBarMarkersType == TPOChartMarkerType.None)
+        if (this.TPOChartSettings.EachBarMarkersType == TPOChartMarkerType.Marker)
         {
             if (this.TPOChartSettings.ShowMarkerOnEachBar == TPOChartBarPriceType.Open && type.HasFlag(TPOChartLetterType.OpenOfBar) ||
                 this.TPOChartSettings.ShowMarkerOnEachBar == TPOChartBarPriceType.Close && type.HasFlag(TPOChartLetterType.CloseOfBar) ||

@@ -23,15 +23,15 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
     /// </summary>
     public bool ShowOpenMarkers
     {
-        get => this.showOpenMarkers;
+        get => this.showOpenMarker;
         // Assigning always raises a redraw request, even when the new value equals the current
         // one, so repeated sets each trigger a redraw.
         set
         {
-            this.showOpenMarkers = value;
+            this.showOpenMarker = value;
             // The null-conditional call makes this a plain field store while no change callback is
             // attached; the value is kept and the next draw picks it up.
-            this.applySettingsChange?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+            this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
         }
     }
 
@@ -50,13 +50,13 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
     /// </summary>
     public TPOChartMarkerType OpenMarkersType
     {
-        get => this.openMarkersType;
+        get => this.openMarkerType;
         // Shape changes alter what is painted, so they request a redraw; the open colours above do
         // not, and take effect only on a later redraw.
         set
         {
-            this.openMarkersType = value;
-            this.applySettingsChange?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+            this.openMarkerType = value;
+            this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
         }
     }
 
@@ -71,7 +71,7 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
         set
         {
             this.openMarkersDrawLinesMode = value;
-            this.applySettingsChange?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+            this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
         }
     }
 
@@ -96,15 +96,15 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
     /// </summary>
     public bool ShowCloseMarkers
     {
-        get => this.showCloseMarkers;
+        get => this.showCloseMarker;
         // Mirrors the open-marker toggle: every assignment requests a redraw whether or not the
         // value changed.
         set
         {
-            this.showCloseMarkers = value;
+            this.showCloseMarker = value;
             // The store happens before the callback, so a handler reading ShowCloseMarkers already
             // sees the new value.
-            this.applySettingsChange?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+            this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
         }
     }
 
@@ -123,13 +123,13 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
     /// </summary>
     public TPOChartMarkerType CloseMarkersType
     {
-        get => this.closeMarkersType;
+        get => this.closeMarkerType;
         // Close-marker colours do not request a redraw; only the shape and line mode setters here
         // and below do.
         set
         {
-            this.closeMarkersType = value;
-            this.applySettingsChange?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+            this.closeMarkerType = value;
+            this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
         }
     }
 
@@ -144,7 +144,7 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
         set
         {
             this.closeMarkersDrawLinesMode = value;
-            this.applySettingsChange?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+            this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
         }
     }
 
@@ -199,22 +199,22 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
     /// </summary>
     public TPOChartMarkerType EachBarMarkersType
     {
-        get => this.eachBarMarkersType;
+        get => this.showMarkerOnEachBarShape;
         // This is the only per-bar setter that requests a redraw; the per-bar fill and border
         // colours above are plain stores.
         set
         {
-            this.eachBarMarkersType = value;
+            this.showMarkerOnEachBarShape = value;
             // The field is written first and the redraw is requested afterwards, so the redraw
             // sees the new marker type.
-            this.applySettingsChange?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+            this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
         }
     }
 
     /// <summary>
     /// Gets or sets VAPositionType
     /// </summary>
-    public TPOChartVAProfilePosition VAPositionType { get => this.vaPositionType; set => this.vaPositionType = value; }
+    public TPOChartVAProfilePosition VAPositionType { get => this.showMarkerOnEachBarPosition; set => this.showMarkerOnEachBarPosition = value; }
 
     /// <summary>
     /// Gets or sets VAWidthPercentage

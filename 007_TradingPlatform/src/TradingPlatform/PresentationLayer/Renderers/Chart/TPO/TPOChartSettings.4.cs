@@ -16,8 +16,8 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
     /// </summary>
     public event Action<TPOChartSettingsChangesType>? OnSettingChanged
     {
-        add => 낒냀낱 += value;
-        remove => 낒냀낱 -= value;
+        add => settingsChanged += value;
+        remove => settingsChanged -= value;
     }
     /// <summary>
     /// With no subscribers this does nothing. A subscriber that throws stops the remaining
@@ -25,7 +25,7 @@ public partial class TPOChartSettings : ICustomizable, IThemeChanged
     /// </summary>
     public void CallOnSettingChanged(TPOChartSettingsChangesType changesType)
     {
-        낒냀낱?.Invoke(changesType);
+        settingsChanged?.Invoke(changesType);
     }
 
     /// <summary>

@@ -13,128 +13,128 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         /// </summary>
         public ColorResource BarNoneColor
         {
-            get { return this.낒냀냛; }
-            set { this.낒냀냛 = value; }
+            get { return this.barNoneColor; }
+            set { this.barNoneColor = value; }
         }
 
         public ColorResource BarUpTextColor
         {
-            get { return this.낒냀낧; }
-            set { this.낒냀낧 = value; }
+            get { return this.barUpTextColor; }
+            set { this.barUpTextColor = value; }
         }
 
         public ColorResource BarDownTextColor
         {
-            get { return this.낒냀냲; }
-            set { this.낒냀냲 = value; }
+            get { return this.barDownTextColor; }
+            set { this.barDownTextColor = value; }
         }
 
         public ColorResource BarNoneTextColor
         {
-            get { return this.낒냀넂; }
-            set { this.낒냀넂 = value; }
+            get { return this.barNoneTextColor; }
+            set { this.barNoneTextColor = value; }
         }
 
         public ColorResource VolumeNotLoadedColor
         {
-            get { return this.낒냀냏; }
-            set { this.낒냀냏 = value; }
+            get { return this.volumeNotLoadedColor; }
+            set { this.volumeNotLoadedColor = value; }
         }
 
         public ColorResource VolumeColor
         {
-            get { return this.낒냀널; }
-            set { this.낒냀널 = value; }
+            get { return this.volumeColor; }
+            set { this.volumeColor = value; }
         }
 
         public ColorResource VolumeTextColor
         {
-            get { return this.낒냀냢; }
-            set { this.낒냀냢 = value; }
+            get { return this.volumeTextColor; }
+            set { this.volumeTextColor = value; }
         }
 
         public ColorResource HeatmapTextColor
         {
-            get { return this.낒냀냙; }
-            set { this.낒냀냙 = value; }
+            get { return this.heatmapTextColor; }
+            set { this.heatmapTextColor = value; }
         }
 
         public ColorResource DeltaUpColor
         {
-            get { return this.낒냀넅; }
-            set { this.낒냀넅 = value; }
+            get { return this.deltaUpColor; }
+            set { this.deltaUpColor = value; }
         }
 
         public ColorResource DeltaDownColor
         {
-            get { return this.낒냀냑; }
-            set { this.낒냀냑 = value; }
+            get { return this.deltaDownColor; }
+            set { this.deltaDownColor = value; }
         }
 
         public ColorResource DeltaNoneColor
         {
-            get { return this.낒냀나; }
-            set { this.낒냀나 = value; }
+            get { return this.deltaNoneColor; }
+            set { this.deltaNoneColor = value; }
         }
 
         public ColorResource DeltaUpTextColor
         {
-            get { return this.낒냀넍; }
-            set { this.낒냀넍 = value; }
+            get { return this.deltaUpTextColor; }
+            set { this.deltaUpTextColor = value; }
         }
 
         public ColorResource DeltaDownTextColor
         {
-            get { return this.낒냀냅; }
-            set { this.낒냀냅 = value; }
+            get { return this.deltaDownTextColor; }
+            set { this.deltaDownTextColor = value; }
         }
 
         public ColorResource DeltaNoneTextColor
         {
-            get { return this.낒냀낞; }
-            set { this.낒냀낞 = value; }
+            get { return this.deltaNoneTextColor; }
+            set { this.deltaNoneTextColor = value; }
         }
 
         public ColorResource SingleProfileColor
         {
-            get { return this.낒냀낮; }
-            set { this.낒냀낮 = value; }
+            get { return this.singleProfileColor; }
+            set { this.singleProfileColor = value; }
         }
 
         public ColorResource SingleProfileTextColor
         {
-            get { return this.낒냞낿; }
-            set { this.낒냞낿 = value; }
+            get { return this.singleProfileTextColor; }
+            set { this.singleProfileTextColor = value; }
         }
 
         public ColorResource InitialBalanceColor
         {
-            get { return this.낒냞낒; }
-            set { this.낒냞낒 = value; }
+            get { return this.initialBalanceColor; }
+            set { this.initialBalanceColor = value; }
         }
 
         public ColorResource InitialBalanceBorderColor
         {
-            get { return this.낒냞낭; }
-            set { this.낒냞낭 = value; }
+            get { return this.initialBalanceBorderColor; }
+            set { this.initialBalanceBorderColor = value; }
         }
 
         public ColorResource LetterHoveredBackgroundColor
         {
-            get { return this.낒냞넌; }
-            set { this.낒냞넌 = value; }
+            get { return this.letterHoveredBackgroundColor; }
+            set { this.letterHoveredBackgroundColor = value; }
         }
 
         public ColorResource InvalidProfileColor
         {
-            get { return this.낒냞냶; }
-            set { this.낒냞냶 = value; }
+            get { return this.invalidProfileColor; }
+            set { this.invalidProfileColor = value; }
         }
 
         public ColorResource InvalidProfileTextColor
         {
-            get { return this.낒냞냎; }
-            set { this.낒냞냎 = value; }
+            get { return this.invalidProfileTextColor; }
+            set { this.invalidProfileTextColor = value; }
         }
 
         /// <summary>
@@ -143,8 +143,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         /// </summary>
         public Font Font
         {
-            get { return this.낒냞낰; }
-            set { this.낒냞낰 = value; }
+            get { return this.font; }
+            set { this.font = value; }
         }
 
         /// <summary>
@@ -183,8 +183,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         /// </summary>
         public bool FixedRatio
         {
-            get { return this.낒냞낣; }
-            set { this.낒냞낣 = value; }
+            get { return this.fixedRatio; }
+            set { this.fixedRatio = value; }
         }
 
         /// <summary>
@@ -193,23 +193,23 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         /// </summary>
         public bool ShowProfileRowCount
         {
-            get { return this.낒냞냯; }
-            set { this.낒냞냯 = value; }
+            get { return this.showProfileRowCount; }
+            set { this.showProfileRowCount = value; }
         }
 
         public NativeAlignment ProfileRowTextAligment
         {
-            get { return this.낒냞냬; }
+            get { return this.profileRowAlignment; }
             // Every assignment builds a new StringFormat, so the row text format always matches
             // the last alignment set, even when the same value is assigned again. Rows are drawn
             // on one line, centred vertically, and text too long for the cell is cut with an
             // ellipsis.
             set
             {
-                this.낒냞냬 = value;
+                this.profileRowAlignment = value;
                 this.profileRowStringFormat = new StringFormat()
                 {
-                    Alignment = this.낒냞냬 == NativeAlignment.Center ? StringAlignment.Center : this.낒냞냬 == NativeAlignment.Right ? StringAlignment.Near : StringAlignment.Far,
+                    Alignment = this.profileRowAlignment == NativeAlignment.Center ? StringAlignment.Center : this.profileRowAlignment == NativeAlignment.Right ? StringAlignment.Near : StringAlignment.Far,
                     LineAlignment = StringAlignment.Center,
                     Trimming = StringTrimming.EllipsisCharacter,
                     FormatFlags = StringFormatFlags.NoWrap
@@ -219,21 +219,21 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
         public ColorResource ProfileRowCountBackColor
         {
-            get { return this.낒냞납; }
-            set { this.낒냞납 = value; }
+            get { return this.profileRowCountBackColor; }
+            set { this.profileRowCountBackColor = value; }
         }
 
         public ColorResource ProfileRowCountForeColor
         {
-            get { return this.낒냞낷; }
-            set { this.낒냞낷 = value; }
+            get { return this.profileRowCountForeColor; }
+            set { this.profileRowCountForeColor = value; }
         }
 
         /// <summary>
         /// The null-conditional call makes this a no-op when nothing is subscribed. The only change
         /// kind it reports is RequireRedraw; subscribers get no detail of what changed.
         /// </summary>
-        private void RequireRedraw() => this.낒냀낱?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
+        private void RequireRedraw() => this.settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
     }
 }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

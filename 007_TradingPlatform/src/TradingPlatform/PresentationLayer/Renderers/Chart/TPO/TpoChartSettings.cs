@@ -54,15 +54,15 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 	/// </summary>
 	public bool UseCustomStep { get => useCustomStep;set=> useCustomStep = value; }
 
-	public bool ShowBar { get => 낒냕냛;set => 낒냕냛 = value; }
+	public bool ShowBar { get => showBar;set => showBar = value; }
 	/// <summary>
 	/// The colour, border, width and style setters in this class store the value without notifying.
 	/// A caller changing only these must trigger a redraw itself.
 	/// </summary>
-	public ColorResource ShowBarBarUpColor { get => 낒냕낧;set => 낒냕낧 = value; }
-	public ColorResource ShowBarBarDownColor { get => 낒냕냲;set => 낒냕냲 = value; }
-	public ColorResource ShowBarBarUpBorderColor { get => 낒냕넂;set => 낒냕넂 = value; }
-	public ColorResource ShowBarBarDownBorderColor { get => 낒냕냏;set => 낒냕냏 = value; }
+	public ColorResource ShowBarBarUpColor { get => showBarBarUpColor;set => showBarBarUpColor = value; }
+	public ColorResource ShowBarBarDownColor { get => showBarBarDownColor;set => showBarBarDownColor = value; }
+	public ColorResource ShowBarBarUpBorderColor { get => showBarBarUpBorderColor;set => showBarBarUpBorderColor = value; }
+	public ColorResource ShowBarBarDownBorderColor { get => showBarBarDownBorderColor;set => showBarBarDownBorderColor = value; }
 
 	/// <summary>
 	/// Unlike ValueAreaPercent, this setter raises RequireRedraw on every assignment, including the
@@ -70,28 +70,28 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 	/// </summary>
 	public TPOChartColoringMode ColoringMode
 	{
-		get => 낒냕널;			set
+		get => coloringMode;			set
 		{
-			낒냕널 = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);		}
+			coloringMode = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);		}
 	}
 	public TPOChartDisplayStyle DisplayStyle
 	{
-		get => 낒냕냢;			set
+		get => displayStyle;			set
 		{
-			낒냕냢 = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);		}
+			displayStyle = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);		}
 	}
 	/// <summary>
 	/// Stored without notification; a new margin shows on the next redraw requested for another
 	/// reason.
 	/// </summary>
-	public int MarginBetweenProfiles { get => 낒냕냙;set => 낒냕냙 = value; }
+	public int MarginBetweenProfiles { get => marginBetweenProfiles;set => marginBetweenProfiles = value; }
 
 	public Color ProfileFrameColorHovered { get => profileFrameColorHovered; set => profileFrameColorHovered = value; }
-	public int ProfileFrameWidthHovered { get => 낒냕냑; set => 낒냕냑 = value; }
-	public LineStyle ProfileFrameStyleHovered { get => 낒냕나; set => 낒냕나 = value; }
+	public int ProfileFrameWidthHovered { get => profileFrameWidthHovered; set => profileFrameWidthHovered = value; }
+	public LineStyle ProfileFrameStyleHovered { get => profileFrameStyleHovered; set => profileFrameStyleHovered = value; }
 	public Color ProfileFrameColorSelected { get => profileFrameColorSelected; set => profileFrameColorSelected = value; }
-	public int ProfileFrameWidthSelected { get => 낒냕냅; set => 낒냕냅 = value; }
-	public LineStyle ProfileFrameStyleSelected { get => 낒냕낞; set => 낒냕낞 = value; }
+	public int ProfileFrameWidthSelected { get => profileFrameWidthSelected; set => profileFrameWidthSelected = value; }
+	public LineStyle ProfileFrameStyleSelected { get => profileFrameStyleSelected; set => profileFrameStyleSelected = value; }
 
 	/// <summary>
 	/// Toggling visibility only needs a redraw. The value area itself is computed from
@@ -99,9 +99,9 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 	/// </summary>
 	public bool ShowValueArea
 	{ 
-		get => 낒냕낮;set
+		get => showValueArea;set
 		{
-		낒냕낮 = value;
+		showValueArea = value;
 		settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
 	}
 	}
@@ -128,14 +128,14 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
     /// <summary>
     /// Redraw only. The coloring mode chooses how already computed rows are painted.
     /// </summary>
-    public TPOOutOfValueAreaColoringMode OutOfValueAreaColoringMode { get => 낒냀낒; set
+    public TPOOutOfValueAreaColoringMode OutOfValueAreaColoringMode { get => outOfValueAreaColoringMode; set
 	    {
-		    낒냀낒 = value;
+		    outOfValueAreaColoringMode = value;
 			settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);		}
 	}
 
-	public ColorResource OutOfValueAreaCustomBackColor { get => 낒냀낭; set => 낒냀낭 = value; }
-	public ColorResource OutOfValueAreaCustomTextColor { get => 낒냀넌; set => 낒냀넌 = value; }
+	public ColorResource OutOfValueAreaCustomBackColor { get => outOfValueAreaCustomBackColor; set => outOfValueAreaCustomBackColor = value; }
+	public ColorResource OutOfValueAreaCustomTextColor { get => outOfValueAreaCustomTextColor; set => outOfValueAreaCustomTextColor = value; }
 
 	public TPODrawLinesMode ValueAreaLinesMode { 
 		get => valueAreaLinesMode; 
@@ -144,9 +144,9 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 		valueAreaLinesMode = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
 	}
 	}
-	public ColorResource VAHVALColor { get => 낒냀냎; set => 낒냀냎 = value; }
-	public LineStyle VAHVALLineStyle { get => 낒냀낰; set => 낒냀낰 = value; }
-	public int VAHVALLineWidth { get => 낒냀낣; set => 낒냀낣 = value; }
+	public ColorResource VAHVALColor { get => vahValColor; set => vahValColor = value; }
+	public LineStyle VAHVALLineStyle { get => vahValLineStyle; set => vahValLineStyle = value; }
+	public int VAHVALLineWidth { get => vahValLineWidth; set => vahValLineWidth = value; }
 
 	public  TPODrawLinesMode SinglesDrawLinesMode { 
 		get => singlesDrawLinesMode; 
@@ -156,10 +156,10 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 	}
 	}
 
-	public ColorResource SinglesColor { get => 낒냀냬; set => 낒냀냬 = value; }
+	public ColorResource SinglesColor { get => singlesColor; set => singlesColor = value; }
 
-	public LineStyle SinglesLineStyle { get => 낒냀납; set => 낒냀납 = value; }
-	public int SinglesLineWidth { get => 낒냀낷; set => 낒냀낷 = value; }
+	public LineStyle SinglesLineStyle { get => singlesLineStyle; set => singlesLineStyle = value; }
+	public int SinglesLineWidth { get => singlesLineWidth; set => singlesLineWidth = value; }
 
 	public TPOChartBarPriceType ShowMarkerOnEachBar { 
 		get => showMarkerOnEachBar; 
@@ -189,18 +189,18 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 		pocDrawLinesMode = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
 	}
 	}
-	public ColorResource POCColor { get => 낒냀너; set => 낒냀너 = value; }
-	public ColorResource POCFinalColor { get => 낒냀난; set => 낒냀난 = value; }
-	public ColorResource POCMigratingColor { get => 낒냀냣; set => 낒냀냣 = value; }
-	public LineStyle POCLineStyle { get => 낒냀넎; set => 낒냀넎 = value; }
-	public int POCLineWidth { get => 낒냀냤; set => 낒냀냤 = value; }
+	public ColorResource POCColor { get => pocColor; set => pocColor = value; }
+	public ColorResource POCFinalColor { get => pocFinalColor; set => pocFinalColor = value; }
+	public ColorResource POCMigratingColor { get => pocMigratingColor; set => pocMigratingColor = value; }
+	public LineStyle POCLineStyle { get => pocLineStyle; set => pocLineStyle = value; }
+	public int POCLineWidth { get => pocLineWidth; set => pocLineWidth = value; }
 
 	/// <summary>
 	/// No event is raised here, unlike MidPointDrawLinesMode.
 	/// </summary>
-	public bool ShowMidPoint { get => 낒냀냡; set => 낒냀냡 = value; }
+	public bool ShowMidPoint { get => showMidPoint; set => showMidPoint = value; }
 
-	public ColorResource MidPointColor { get => 낒냀낙; set => 낒냀낙 = value; }
+	public ColorResource MidPointColor { get => midPointColor; set => midPointColor = value; }
 
 	public TPODrawLinesMode MidPointDrawLinesMode { 
 		get => midPointDrawLinesMode; 
@@ -210,10 +210,10 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 	}
 	}
 
-	public ColorResource ExtendMidPointColor { get => 낒냀냕; set => 낒냀냕 = value; }
+	public ColorResource ExtendMidPointColor { get => extendMidPointColor; set => extendMidPointColor = value; }
 
-	public LineStyle ExtendMidPointLineStyle { get => 낒냀냀; set => 낒냀냀 = value; }
-	public int ExtendMidPointLineWidth { get => 낒냀냞; set => 낒냀냞 = value; }
+	public LineStyle ExtendMidPointLineStyle { get => midPointLineStyle; set => midPointLineStyle = value; }
+	public int ExtendMidPointLineWidth { get => midPointLineWidth; set => midPointLineWidth = value; }
 
 	public TPODrawLinesMode VolumeAnalysisPOCDrawLinesMode { 
 		get => volumeAnalysisPOCDrawLinesMode; 
@@ -222,9 +222,9 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 		volumeAnalysisPOCDrawLinesMode = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
 	}
 	}
-	public ColorResource VolumeAnalysisPOCLineColor { get => 낒냀넄; set => 낒냀넄 = value; }
-	public LineStyle VolumeAnalysisPOCLineStyle { get => 낒냀냮; set => 낒냀냮 = value; }
-	public int VolumeAnalysisPOCLineWidth { get => 낒냀냴; set => 낒냀냴 = value; }
+	public ColorResource VolumeAnalysisPOCLineColor { get => volumeAnalysisPocLineColor; set => volumeAnalysisPocLineColor = value; }
+	public LineStyle VolumeAnalysisPOCLineStyle { get => volumeAnalysisPocLineStyle; set => volumeAnalysisPocLineStyle = value; }
+	public int VolumeAnalysisPOCLineWidth { get => volumeAnalysisPocLineWidth; set => volumeAnalysisPocLineWidth = value; }
 
 	public TPODrawLinesMode VolumeAnalysisValueAreaDrawLinesMode { 
 		get => volumeAnalysisValueAreaDrawLinesMode; 
@@ -233,17 +233,17 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 		volumeAnalysisValueAreaDrawLinesMode = value;settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);
 	}
 	}
-	public ColorResource VolumeAnalysisValueAreaLineColor { get => 낒냀냄; set => 낒냀냄 = value; }
-	public LineStyle VolumeAnalysisValueAreaLineStyle { get => 낒냀냋; set => 낒냀냋 = value; }
-	public int VolumeAnalysisValueAreaLineWidth { get => 낒냀낟; set => 낒냀낟 = value; }
+	public ColorResource VolumeAnalysisValueAreaLineColor { get => volumeAnalysisValueAreaLineColor; set => volumeAnalysisValueAreaLineColor = value; }
+	public LineStyle VolumeAnalysisValueAreaLineStyle { get => volumeAnalysisValueAreaLineStyle; set => volumeAnalysisValueAreaLineStyle = value; }
+	public int VolumeAnalysisValueAreaLineWidth { get => volumeAnalysisValueAreaLineWidth; set => volumeAnalysisValueAreaLineWidth = value; }
 
 	/// <summary>
 	/// No event is raised when the initial balance is switched on or off. Only its style, period,
 	/// coefficient and line modes notify.
 	/// </summary>
-	public bool ShowInitialBalance { get => 낒냀냆; set => 낒냀냆 = value; }
+	public bool ShowInitialBalance { get => showInitialBalance; set => showInitialBalance = value; }
 
-	public bool InitialBalanceShowOpenPriceMarkerOnIBBar { get => 낒냀냘; set => 낒냀냘 = value; }
+	public bool InitialBalanceShowOpenPriceMarkerOnIBBar { get => initialBalanceShowOpenPriceMarkerOnIBBar; set => initialBalanceShowOpenPriceMarkerOnIBBar = value; }
 
 	/// <summary>
 	/// Redraw only; the style does not affect InitialBalanceRange.
@@ -263,10 +263,10 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
     /// </summary>
     public int InitialBalanceKoeficient
     {
-        get => 낒냀남;
+        get => initialBalancePeriodValue;
         set
         {
-            낒냀남 = value;
+            initialBalancePeriodValue = value;
             settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRecalculate);
         }
     }
@@ -277,10 +277,10 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
     /// </summary>
     public BasePeriod InitialBalancePeriod
     {
-        get => 낒냀낺;
+        get => initialBalanceBasePeriod;
         set
         {
-            낒냀낺 = value;
+            initialBalanceBasePeriod = value;
             settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRecalculate);
         }
     }
@@ -302,9 +302,9 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
         }
     }
 
-	public ColorResource InitialBalanceHighLineColor { get => 낒냀냸;set => 낒냀냸 = value; }
-	public LineStyle InitialBalanceHighLineStyle { get => 낒냀낸; set => 낒냀낸 = value; }
-	public int InitialBalanceHighLineWidth { get => 낒냀낦; set => 낒냀낦 = value; }
+	public ColorResource InitialBalanceHighLineColor { get => initialBalanceHighLineColor;set => initialBalanceHighLineColor = value; }
+	public LineStyle InitialBalanceHighLineStyle { get => initialBalanceHighLineStyle; set => initialBalanceHighLineStyle = value; }
+	public int InitialBalanceHighLineWidth { get => initialBalanceHighLineWidth; set => initialBalanceHighLineWidth = value; }
 
 	public TPODrawLinesMode InitialBalanceLowDrawLinesMode
     {
@@ -316,9 +316,9 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
         }
     }
 
-	public ColorResource InitialBalanceLowLineColor { get => 낒냀냵;set => 낒냀냵 = value; }
-	public LineStyle InitialBalanceLowLineStyle { get => 낒냀냚; set => 낒냀냚 = value; }
-	public int InitialBalanceLowLineWidth { get => 낒냀냇; set => 낒냀냇 = value; }
+	public ColorResource InitialBalanceLowLineColor { get => initialBalanceLowLineColor;set => initialBalanceLowLineColor = value; }
+	public LineStyle InitialBalanceLowLineStyle { get => initialBalanceLowLineStyle; set => initialBalanceLowLineStyle = value; }
+	public int InitialBalanceLowLineWidth { get => initialBalanceLowLineWidth; set => initialBalanceLowLineWidth = value; }
 
 	public TPODrawLinesMode InitialBalanceMidDrawLinesMode
     {
@@ -330,9 +330,9 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
         }
     }
 
-	public ColorResource InitialBalanceMidLineColor { get => 낒냀넏; set => 낒냀넏 = value; }
-	public LineStyle InitialBalanceMidLineStyle { get => 낒냀냧; set => 낒냀냧 = value; }
-	public int InitialBalanceMidLineWidth { get => 낒냀냪; set => 낒냀냪 = value; }
+	public ColorResource InitialBalanceMidLineColor { get => initialBalanceMidLineColor; set => initialBalanceMidLineColor = value; }
+	public LineStyle InitialBalanceMidLineStyle { get => initialBalanceMidLineStyle; set => initialBalanceMidLineStyle = value; }
+	public int InitialBalanceMidLineWidth { get => initialBalanceMidLineWidth; set => initialBalanceMidLineWidth = value; }
 
 	public TPODrawLinesMode InitialBalanceExtension1LinesMode
     {
@@ -347,13 +347,13 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 	/// <summary>
 	/// Stored silently; only the matching LinesMode setter notifies listeners.
 	/// </summary>
-	public int InitialBalanceExtension1Value { get => 낒냀넑; set => 낒냀넑 = value; }
-	public ColorResource InitialBalanceExtension1UpperLineColor { get => 낒냀낵; set => 낒냀낵 = value; }
-	public LineStyle InitialBalanceExtension1UpperLineStyle { get => 낒냀났; set => 낒냀났 = value; }
-	public int InitialBalanceExtension1UpperLineWidth { get => 낒냀낡; set => 낒냀낡 = value; }
-	public ColorResource InitialBalanceExtension1BottomLineColor { get => 낒냀낲; set => 낒냀낲 = value; }
-	public LineStyle InitialBalanceExtension1BottomLineStyle { get => 낒냀낕; set => 낒냀낕 = value; }
-	public int InitialBalanceExtension1BottomLineWidth { get => 낒냀낢; set => 낒냀낢 = value; }
+	public int InitialBalanceExtension1Value { get => initialBalanceExtension1Percent; set => initialBalanceExtension1Percent = value; }
+	public ColorResource InitialBalanceExtension1UpperLineColor { get => initialBalanceExtension1UpperLineColor; set => initialBalanceExtension1UpperLineColor = value; }
+	public LineStyle InitialBalanceExtension1UpperLineStyle { get => initialBalanceExtension1UpperLineStyle; set => initialBalanceExtension1UpperLineStyle = value; }
+	public int InitialBalanceExtension1UpperLineWidth { get => initialBalanceExtension1UpperLineWidth; set => initialBalanceExtension1UpperLineWidth = value; }
+	public ColorResource InitialBalanceExtension1BottomLineColor { get => initialBalanceExtension1BottomLineColor; set => initialBalanceExtension1BottomLineColor = value; }
+	public LineStyle InitialBalanceExtension1BottomLineStyle { get => initialBalanceExtension1BottomLineStyle; set => initialBalanceExtension1BottomLineStyle = value; }
+	public int InitialBalanceExtension1BottomLineWidth { get => initialBalanceExtension1BottomLineWidth; set => initialBalanceExtension1BottomLineWidth = value; }
 
 	public TPODrawLinesMode InitialBalanceExtension2LinesMode
     {
@@ -365,13 +365,13 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
         }
     }
 
-	public int InitialBalanceExtension2Value { get => 낒냀낾;set => 낒냀낾 = value; }
-	public ColorResource InitialBalanceExtension2UpperLineColor { get => 낒냀낓; set => 낒냀낓 = value; }
-	public LineStyle InitialBalanceExtension2UpperLineStyle { get => 낒냀낻; set => 낒냀낻 = value; }
-	public int InitialBalanceExtension2UpperLineWidth { get => 낒냀냐; set => 낒냀냐 = value; }
-	public ColorResource InitialBalanceExtension2BottomLineColor { get => 낒냀냝; set => 낒냀냝 = value; }
-	public LineStyle InitialBalanceExtension2BottomLineStyle { get => 낒냀냜; set => 낒냀냜 = value; }
-	public int InitialBalanceExtension2BottomLineWidth { get => 낒냀냻; set => 낒냀냻 = value; }
+	public int InitialBalanceExtension2Value { get => initialBalanceExtension2Percent;set => initialBalanceExtension2Percent = value; }
+	public ColorResource InitialBalanceExtension2UpperLineColor { get => initialBalanceExtension2UpperLineColor; set => initialBalanceExtension2UpperLineColor = value; }
+	public LineStyle InitialBalanceExtension2UpperLineStyle { get => initialBalanceExtension2UpperLineStyle; set => initialBalanceExtension2UpperLineStyle = value; }
+	public int InitialBalanceExtension2UpperLineWidth { get => initialBalanceExtension2UpperLineWidth; set => initialBalanceExtension2UpperLineWidth = value; }
+	public ColorResource InitialBalanceExtension2BottomLineColor { get => initialBalanceExtension2BottomLineColor; set => initialBalanceExtension2BottomLineColor = value; }
+	public LineStyle InitialBalanceExtension2BottomLineStyle { get => initialBalanceExtension2BottomLineStyle; set => initialBalanceExtension2BottomLineStyle = value; }
+	public int InitialBalanceExtension2BottomLineWidth { get => initialBalanceExtension2BottomLineWidth; set => initialBalanceExtension2BottomLineWidth = value; }
 
 	public TPODrawLinesMode InitialBalanceExtension3LinesMode
     {
@@ -383,13 +383,13 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
         }
     }
 
-	public int InitialBalanceExtension3Value { get => 낒냀냱; set => 낒냀냱 = value; }
-	public ColorResource InitialBalanceExtension3UpperLineColor { get => 낒냀냠; set => 낒냀냠 = value; }
-	public LineStyle InitialBalanceExtension3UpperLineStyle { get => 낒냀낔; set => 낒냀낔 = value; }
-	public int InitialBalanceExtension3UpperLineWidth { get => 낒냀냩; set => 낒냀냩 = value; }
-	public ColorResource InitialBalanceExtension3BottomLineColor { get => 낒냀냗; set => 낒냀냗 = value; }
-	public LineStyle InitialBalanceExtension3BottomLineStyle { get => 낒냀냿; set => 낒냀냿 =value; }
-	public int InitialBalanceExtension3BottomLineWidth { get => 낒냀낫; set => 낒냀낫 = value; }
+	public int InitialBalanceExtension3Value { get => initialBalanceExtension3Percent; set => initialBalanceExtension3Percent = value; }
+	public ColorResource InitialBalanceExtension3UpperLineColor { get => initialBalanceExtension3UpperLineColor; set => initialBalanceExtension3UpperLineColor = value; }
+	public LineStyle InitialBalanceExtension3UpperLineStyle { get => initialBalanceExtension3UpperLineStyle; set => initialBalanceExtension3UpperLineStyle = value; }
+	public int InitialBalanceExtension3UpperLineWidth { get => initialBalanceExtension3UpperLineWidth; set => initialBalanceExtension3UpperLineWidth = value; }
+	public ColorResource InitialBalanceExtension3BottomLineColor { get => initialBalanceExtension3BottomLineColor; set => initialBalanceExtension3BottomLineColor = value; }
+	public LineStyle InitialBalanceExtension3BottomLineStyle { get => initialBalanceExtension3BottomLineStyle; set => initialBalanceExtension3BottomLineStyle =value; }
+	public int InitialBalanceExtension3BottomLineWidth { get => initialBalanceExtension3BottomLineWidth; set => initialBalanceExtension3BottomLineWidth = value; }
 
 	public TPODrawLinesMode InitialBalanceExtension4LinesMode
     {
@@ -401,19 +401,19 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
         }
     }
 
-	public int InitialBalanceExtension4Value { get => 낒냀냃; set => 낒냀냃 = value; }
-	public ColorResource InitialBalanceExtension4UpperLineColor { get => 낒냀냒; set => 낒냀냒 =value; }
-	public LineStyle InitialBalanceExtension4UpperLineStyle { get => 낒냀넇; set => 낒냀넇 = value; }
-	public int InitialBalanceExtension4UpperLineWidth { get => 낒냀냾; set => 낒냀냾 = value; }
-	public ColorResource InitialBalanceExtension4BottomLineColor { get => 낒냀낖; set => 낒냀낖 = value; }
+	public int InitialBalanceExtension4Value { get => initialBalanceExtension4Percent; set => initialBalanceExtension4Percent = value; }
+	public ColorResource InitialBalanceExtension4UpperLineColor { get => initialBalanceExtension4UpperLineColor; set => initialBalanceExtension4UpperLineColor =value; }
+	public LineStyle InitialBalanceExtension4UpperLineStyle { get => initialBalanceExtension4UpperLineStyle; set => initialBalanceExtension4UpperLineStyle = value; }
+	public int InitialBalanceExtension4UpperLineWidth { get => initialBalanceExtension4UpperLineWidth; set => initialBalanceExtension4UpperLineWidth = value; }
+	public ColorResource InitialBalanceExtension4BottomLineColor { get => initialBalanceExtension4BottomLineColor; set => initialBalanceExtension4BottomLineColor = value; }
 
-	public int BuildFromKoeficient { get => 낒냕낪; set => 낒냕낪 = value; }
+	public int BuildFromKoeficient { get => buildFromPeriodValue; set => buildFromPeriodValue = value; }
 	/// <summary>
 	/// A new aggregation object is built on each read from BuildFromPeriod and BuildFromKoeficient,
 	/// always with tick history.
 	/// </summary>
 	public HistoryAggregationTime BuildFromHistoryAggregation => new HistoryAggregationTime(new Period(BuildFromPeriod, BuildFromKoeficient), HistoryType.Tick);
-	public int ProfileKoeficient { get => 낒냕낱; set => 낒냕낱 = value; }
+	public int ProfileKoeficient { get => profilePeriodValue; set => profilePeriodValue = value; }
 	/// <summary>
 	/// Style has no field of its own. It reads Model and writes through chartController, so both
 	/// must be assigned before the first access, or a null reference is thrown.
@@ -428,16 +428,16 @@ public partial class TPOChartSettings : ICustomizable,IThemeChanged
 	/// <summary>
 	/// Redraw only; no recalculation is requested when the step changes.
 	/// </summary>
-	public int CustomStep { get => 낒냕냷; set
+	public int CustomStep { get => rowSizeInTicks; set
 		{
-		낒냕냷 = value;
+		rowSizeInTicks = value;
 		settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);	}	}
 	/// <summary>
 	/// Raises RequireRedraw on every set, same as CustomStep.
 	/// </summary>
-	public bool SynhronizeVolumeAnalysisCustomeStepWithTPOCustomeStep { get => 낒냕냊; set
+	public bool SynhronizeVolumeAnalysisCustomeStepWithTPOCustomeStep { get => synchronizeVolumeAnalysisCustomStep; set
 		{
-		낒냕냊 = value;
+		synchronizeVolumeAnalysisCustomStep = value;
 		settingsChanged?.Invoke(TPOChartSettingsChangesType.RequireRedraw);	}	}
 
 	/// <summary>
