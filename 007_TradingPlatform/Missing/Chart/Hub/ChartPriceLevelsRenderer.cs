@@ -4,7 +4,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// The main window's price-levels layer (a plain stand-in: it holds its chart and draws nothing of its own; the
     /// base renderer's drawing is all it does).
     /// </summary>
-    public class ChartPriceLevelsRenderer : ChartBaseRenderer
+    public partial class ChartPriceLevelsRenderer : ChartBaseRenderer
     {
         protected readonly Chart chart;
 

@@ -1,3 +1,4 @@
+using My = TradingPlatform.PresentationLayer.Plugins.My;
 using System;
 using System.Collections.Generic;
 using System.Linq;

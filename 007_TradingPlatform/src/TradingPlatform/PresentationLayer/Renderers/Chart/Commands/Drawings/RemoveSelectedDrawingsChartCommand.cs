@@ -1,3 +1,4 @@
+using My = TradingPlatform.PresentationLayer.Plugins.My;
 using System.Linq;
 using TradingPlatform.PresentationLayer.Plugins;
 

@@ -1,3 +1,4 @@
+using TradingPlatform.PresentationLayer.Plugins.My.Resources;
 using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;

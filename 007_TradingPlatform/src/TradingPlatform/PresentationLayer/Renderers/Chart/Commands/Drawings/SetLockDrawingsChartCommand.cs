@@ -1,3 +1,4 @@
+using My = TradingPlatform.PresentationLayer.Plugins.My;
 using System.Linq;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Chart.Session_Tools;

@@ -1,3 +1,4 @@
+using TradingPlatform.PresentationLayer.Plugins;
 using System.Threading.Tasks;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading

@@ -1,3 +1,4 @@
+using TradingPlatform.PresentationLayer.Plugins;
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading
 {
     /// <summary>

@@ -1,3 +1,4 @@
+using TradingPlatform.PresentationLayer.Plugins;
 using System;
 using System.Threading.Tasks;
 
