@@ -12,4 +12,7 @@ public enum BusinessObjectState
     Disconnected,
     // 046's Trading Simulator panel's name (h/sim)
     Active = Real,
+    // the TPO chart's names (h/chartb): a symbol being removed, a symbol still being built
+    PendingDelete = 50,
+    Building = 51,
 }

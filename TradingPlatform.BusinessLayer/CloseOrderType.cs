@@ -7,4 +7,5 @@ public enum CloseOrderType
     TakeProfit,
     SL = StopLoss, // the orders panel's names (h/orders)
     TP = TakeProfit,
+    Sl = StopLoss, // the chart's cancel-bracket command's name (h/chartb)
 }

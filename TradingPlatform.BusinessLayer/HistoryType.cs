@@ -26,4 +26,6 @@ public enum HistoryType
     // 007's simulation controls' names (h/sim)
     Trades = Last,
     OpenInterest = 8,
+    // the TPO chart's name (h/chartb)
+    UpDown = 120,
 }

@@ -36,4 +36,6 @@ public enum NettingType
     Account_Immediate = 131,
     Account = 132,
     No = 133,
+    // the chart's break-even command's name (h/chartb)
+    PartialNetting = 140,
 }

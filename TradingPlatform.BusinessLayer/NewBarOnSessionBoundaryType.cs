@@ -5,4 +5,6 @@ public enum NewBarOnSessionBoundaryType
 {
     None,
     SessionBoundary,
+    // the TPO chart's name (h/chartb)
+    Close = 10,
 }

@@ -23,4 +23,6 @@ public enum SymbolVolumeType
     // names 035's QUAREVIA vendor uses
     Lot = Volume,
     Currency = 4,
+    // the chart's volume command's name (h/chartb): a symbol without volume
+    None = 50,
 }

@@ -39,4 +39,7 @@ public enum VisibilityMode
     All = ALL,
     // 046's Trading Simulator panel: its saved state, kept in settings, not shown (h/sim)
     HideAll = HiddenInGUI,
+    // the TPO chart's names (h/chartb): its saved vertical-scale bounds, its read-only row-size setting
+    Manual = 300,
+    ReadOnly = 301,
 }

@@ -6,7 +6,7 @@ namespace TradingPlatform.BusinessLayer.Utils.IntervalGeneration;
 /// Walks the bars of a period as a chart draws them (UTC ranges, the end being the next bar's start): Current is the bar that
 /// holds the time the generator was moved to, bars starting at session starts where the sessions container has sessions.
 /// </summary>
-public class ChartIntervalGenerator : IntervalGenerator
+public partial class ChartIntervalGenerator : IntervalGenerator
 {
     private readonly HistoryItemBarCreator barCreator;
     private readonly SessionTransitionMonitor sessions;

@@ -20,7 +20,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// Number-series chart that scrolls by moving the main window's right index i1; every other
     /// window in the container is kept on the same i1 and XScale.
     /// </summary>
-    public class SeriesChart : ChartBase, IScrollableChart, ICrosshairable, ISeriesZoomableChart
+    public partial class SeriesChart : ChartBase, IScrollableChart, ICrosshairable, ISeriesZoomableChart
 
     {
         protected ChartWindow mainWindow;

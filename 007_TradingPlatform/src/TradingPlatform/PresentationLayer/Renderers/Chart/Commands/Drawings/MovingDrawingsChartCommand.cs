@@ -71,7 +71,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
             if (MovingTool == null)
                 return true;
 
-            if (MovingTool.state.IsChanging)
+            if (MovingTool.movement.IsMoving)
             {
                 // Escape on a trading tool finishes the move in error mode, which is switched off
                 // again straight after.

@@ -37,8 +37,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
         {
 			// Selected drawings take priority: if any drawing is selected, hovered ones are
 			// ignored, so a click-selected set is never widened by whatever the pointer rests on.
-			SelectionState selectionState = Chart.ToolsRenderer.AllTools.Any(a => a != null && a.DrawingToolState.CurrentState == SelectionState.Selected) ? SelectionState.Selected : SelectionState.HoverOver;
-			return Chart.ToolsRenderer.AllTools.Where(a => a != null && a.DrawingToolState.CurrentState == selectionState).ToArray();
+			SelectionState selectionState = Chart.ToolsRenderer.AllTools.Any(a => a != null && a.Selection.CurrentState == SelectionState.Selected) ? SelectionState.Selected : SelectionState.Hovered;
+			return Chart.ToolsRenderer.AllTools.Where(a => a != null && a.Selection.CurrentState == selectionState).ToArray();
         }
 
     }

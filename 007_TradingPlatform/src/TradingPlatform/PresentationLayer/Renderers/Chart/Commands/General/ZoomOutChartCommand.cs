@@ -83,7 +83,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General
             // The old i1 and im are read above, before the zoom changes them.
             scrollableChart.MainWindow.ZoomOut(isMainStep);
             SeriesChartZoomingType zoomingType = iSeriesZoomableChart.ZoomingType;
-            if (zoomingType == SeriesChartZoomingType.Center || zoomingType == SeriesChartZoomingType.SaveHoveredBar)
+            if (zoomingType == SeriesChartZoomingType.SaveMiddle || zoomingType == SeriesChartZoomingType.SaveHoveredBar)
             {
                 SeriesChart.낿(scrollableChart, num2, oldI, oldIm, scrollableChart.MainWindow.im);
             }

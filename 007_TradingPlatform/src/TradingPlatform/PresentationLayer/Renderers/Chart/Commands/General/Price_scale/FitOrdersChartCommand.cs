@@ -22,7 +22,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.Pri
             get
             {
                 // The command is only shown on the PrimaryInHost price scale of an ordinary chart.
-                if (renderer.WindowType == ChartPriceScaleRendererWindowType.PrimaryInHost)
+                if (renderer.WindowType == ChartPriceScaleRendererWindowType.Main)
                 {
                     Chart chart = renderer.Chart;
                     return chart != null && !(chart is TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface.DomSurfaceChart) && !(chart is TradingPlatform.PresentationLayer.Renderers.Chart.TPO.TPOChart);

@@ -37,7 +37,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.Vie
         /// </summary>
         public void Execute()
         {
-            infoWindowRenderer.DisplayVariants = infoWindowRenderer.DisplayVariants == DisplayVariants.SeparateWindow ? DisplayVariants.InChart : DisplayVariants.SeparateWindow;
+            infoWindowRenderer.DisplayVariants = infoWindowRenderer.DisplayVariants == DisplayVariants.SeparateWindow ? DisplayVariants.AttachedToCursor : DisplayVariants.SeparateWindow;
         }
 
         #endregion IChartCommand Members
