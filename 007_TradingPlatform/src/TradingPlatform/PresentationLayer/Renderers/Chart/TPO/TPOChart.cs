@@ -1,3 +1,4 @@
+using TPOTimeScale;
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -151,12 +152,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
         protected override ChartSpreadRenderer InitializeSpreadRenderer()
         {
-            return new TPOChartSpreadRenderer(this);
+            return new DefaultChartSpreadRenderer(this);
         }
 
         protected override ChartTimeSeparatorsRenderer InitializeTimeSeparatorsRenderer(ChartTimeScaleRendererSettings settings)
         {
-            return new TPOChartTimeSeparatorsRenderer(this, settings);
+            return new ChartTPOTimeSeparatorsRenderer(this, settings);
         }
 
         protected override InfoWindowRenderer CreateInfoWindowRenderer()
@@ -502,14 +503,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
                 VolumeAnalysisRenderersSet.ExternalVolumeAnalysisRequest = newRequestVolumeAnalysisData;
                 if (newRequestVolumeAnalysisData)
                 {
-                    VolumeAnalysisRenderersSet.ReLoadVolumeInformation(false, false);
+                    VolumeAnalysisRenderersSet.CreateCalculationProgress(false, false);
                 }
                 else
                 {
                     // When the need goes away, both the shared volume data and the profiles'
                     // cached volume info are dropped. This keeps them from holding data that is no
                     // longer shown.
-                    VolumeAnalysisRenderersSet.ClearVolumeInformation();
+                    VolumeAnalysisRenderersSet.ReleaseCalculationProgressIfNotRequired();
                     if(cashItem is TPOChartCasheItem cash)
                     {
                         cash.ClearVolumeInfoCache();

@@ -90,7 +90,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
                     width = RightIndex - LeftIndex + 1 + this.BaseWidth + 1;
                 }
 
-                if (_settings.VolumeProfileContentSettings.Enabled && _settings.VAPositionType == TPOChartVAPositionType.Left)
+                if (_settings.VolumeProfileContentSettings.Enabled && _settings.VAPositionType == TPOChartVAProfilePosition.Split)
                     width += this.BaseWidth;
 
                 return width;
@@ -331,7 +331,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
                 TPOChartLetter letter = new TPOChartLetter
                 {
-                    Identifier = TPOChartLetter.Letters[LetterIndex].ToString(),
+                    Identifier = TPOChartLetter.LETTERS[LetterIndex].ToString(),
                     Direction = direction,
                     BarIndex = index,
                     LetterType = type

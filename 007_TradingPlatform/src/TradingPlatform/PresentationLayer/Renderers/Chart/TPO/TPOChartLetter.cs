@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
   /// <summary>
   /// One time-period letter in the profile, with its bar and the gradient colour helpers.
   /// </summary>
-  public class TPOChartLetter
+  public partial class TPOChartLetter
   {
     public const string LETTERS = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz";
     private const int GRADIENT_COLORS_COUNT = 5;
@@ -52,14 +52,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
       if (forward)
       {
         ++barCount;
-        if (barCount >= LetterSource.GetLetters().Length)
+        if (barCount >= LETTERS.Length)
           barCount = 0;
       }
       else
       {
         --barCount;
         if (barCount < 0)
-          barCount = LetterSource.GetLetters().Length - 1;
+          barCount = LETTERS.Length - 1;
       }
       return barCount;
     }

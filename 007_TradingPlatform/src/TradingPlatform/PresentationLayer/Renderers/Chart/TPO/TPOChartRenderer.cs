@@ -1409,7 +1409,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
         if (this.TPOChartSettings.ShowInitialBalance)
         {
-            if (this.TPOChartSettings.InitialBalanceStyle == TPOChartInitialBalanceStyle.Background)
+            if (this.TPOChartSettings.InitialBalanceStyle == TPOChartInitialBalanceStyle.Area)
             {
                 if (!this.TPOChartSettings.InitialBalanceColor.Color.IsEmpty)
                 {
@@ -2268,7 +2268,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
     private void Reset(NativeMenuItem item)
     {
-        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.RecalculateProfiles();
+        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.RecalculateProfiles(true);
         _chart.RedrawBuffer();
     }
 
@@ -2289,7 +2289,7 @@ public class TPOChartRenderer : ChartBaseRenderer
         if (cashItem.AllowSplitByBar(CurrentHoveredBarIndex) == null)
             return;
 
-        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(CurrentHoveredBarIndex, continuous: continious);
+        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(CurrentHoveredBarIndex, continious: continious);
         _chart.RedrawBuffer();
 
         if (HoveredProfile != null)
@@ -2362,7 +2362,7 @@ public class TPOChartRenderer : ChartBaseRenderer
     {
         if (HoveredProfile != null && HoveredProfile.prevMergeBarIndex >= 0)
         {
-            (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(HoveredProfile.prevMergeBarIndex, continuous: false);
+            (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(HoveredProfile.prevMergeBarIndex, continious: false);
             _chart.RedrawBuffer();
             // The undo point is cleared after use, so an undo runs only once per merge.
             HoveredProfile.prevMergeBarIndex = -1;

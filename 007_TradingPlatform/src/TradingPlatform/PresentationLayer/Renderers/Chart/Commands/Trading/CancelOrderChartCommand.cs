@@ -26,14 +26,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading
             // fields before the user answers.
             var order = _order;
             var chart = _chart;
-            var message = order.OrderType.GetCancelConfirmMessage(new CancelOrderRequestParameters {Order = order}, new FormatSettings {DisplayQuantityInLots = Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType)});
+            var message = order.OrderType.GetCancelConfirmMessage(new CancelOrderRequestParameters {Order = (Order)order}, new FormatSettings {DisplayQuantityInLots = Application.Instance.NeedDisplayQuantityInLots(order.Symbol.SymbolType)});
             Application.Instance.Notifications.ShowConfirmation(message, a =>
             {
                 if (a == MessageBoxResult.Yes)
                 {
                     // SendingSource is read from the chart when the user confirms, not when the
                     // menu was built.
-                    Task.Run(() => Core.Instance.CancelOrder(new CancelOrderRequestParameters {Order = order, SendingSource = chart.SendingSource}));
+                    Task.Run(() => Core.Instance.CancelOrder(new CancelOrderRequestParameters {Order = (Order)order, SendingSource = chart.SendingSource}));
                 }
             }, ResLocalizer.LocalizedResourceOrder);
         }

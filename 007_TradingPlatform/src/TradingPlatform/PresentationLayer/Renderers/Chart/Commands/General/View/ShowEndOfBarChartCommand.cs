@@ -24,7 +24,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.Vie
         /// Hidden on DOM surface charts even when the renderer exists, though Enabled still reports
         /// true there.
         /// </summary>
-        public bool Visible => chart?.EndofBarRenderer != null && !(chart is Renderers.Chart.DomSurface.DomSurfaceChart);
+        public bool Visible => chart?.EndofBarRenderer != null && !(chart is DomSurface.DomSurfaceChart);
 
         public bool Enabled => chart?.EndofBarRenderer != null;
 

@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.Vie
 
         #region IChartCommand Members
 
-        public bool IsActive => chart?.CallShowObjectsToolbarStatusRequested() ?? false;
+        public bool IsActive => chart?.CallShowObjectsToollbarStatusRequested() ?? false;
 
         public bool Visible => chart != null;
 

@@ -32,7 +32,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.Vie
 
         #region IChartCommand Members
 
-        public bool Visible => renderer != null && !(chart is Renderers.Chart.DomSurface.DomSurfaceChart);
+        public bool Visible => renderer != null && !(chart is DomSurface.DomSurfaceChart);
 
         public bool Enabled => renderer != null;
 
