@@ -22,7 +22,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     }
 
     /// <summary>A drawing's data kept by a remove command so the undo can put the same drawing back.</summary>
-    public class DrawingTempData
+    public partial class DrawingTempData
     {
         public DrawingTempData(DataCacheTool dataCacheTool)
         {

@@ -12,7 +12,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO;
 
-public class TPOChartStatisticRenderer : VolumeAnalysisBaseRenderer, IChartDockableRenderer, ILifeless
+public partial class TPOChartStatisticRenderer : VolumeAnalysisBaseRenderer, IChartDockableRenderer, ILifeless
 {
     public const string RENDERER_NAME = "Profiles statistics";
 

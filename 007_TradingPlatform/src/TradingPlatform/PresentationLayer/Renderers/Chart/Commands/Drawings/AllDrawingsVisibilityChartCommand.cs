@@ -27,7 +27,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
             // Selected tools are dropped on every toggle so no hidden drawing stays selected.
             foreach (var selectedTool in chart.ToolsRenderer.GetSelectedToolsList())
             {
-                selectedTool.dataCacheTool.Drop();
+                selectedTool.ResetSelection();
             }
         }
 

@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnaly
             this.statisticField = field;
         }
 
-        public bool IsActive => renderer?.Visibility(statisticField) ?? false;
+        public bool IsActive => renderer?.GetColumnVisible(statisticField) ?? false;
 
         public bool Visible => renderer != null;
 
@@ -27,7 +27,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnaly
         /// </summary>
         public string VisualName => renderer?.ColumnsSettings[statisticField].FullText;
 
-        public void Execute() => renderer.Visibility(statisticField, !renderer.Visibility(statisticField));
+        public void Execute() => renderer.SetColumnVisible(statisticField, !renderer.GetColumnVisible(statisticField));
 
         public bool CanUndo() => renderer?.IsAlive ?? false;
         /// <summary>
