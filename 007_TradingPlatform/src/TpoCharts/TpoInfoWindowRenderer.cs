@@ -8,6 +8,7 @@ namespace TpoCharts
    using System;
    using TradingPlatform.BusinessLayer;
    using System.Runtime.InteropServices; 
+   using TPOInfoWindowItems;
 
     /// <summary>
     /// Info window for TPO charts with eleven fixed rows.
@@ -18,30 +19,30 @@ namespace TpoCharts
         } 
         protected override void InitializeItems()
         { 
-            List<InfoWindowItems.InfoWindowItem> a = new List<InfoWindowItems.InfoWindowItem>(11); 
+            List<InfoWindowCore.InfoWindowItem> a = new List<InfoWindowCore.InfoWindowItem>(11); 
             // SetCount makes the list hold 11 null slots so the span below can assign by position;
             // the count must equal the number of items written, or trailing entries stay null.
             CollectionsMarshal.SetCount(a, 11);
             var span = CollectionsMarshal.AsSpan(a);
             int index = 0; 
-            span[index++] = new TpoInfoItem1(Chart); 
-            span[index++] = new TpoInfoItem2(Chart); 
-            span[index++] = new TpoInfoItem3(Chart); 
-            span[index++] = new TpoInfoItem4(Chart); 
-            span[index++] = new TpoInfoItem5(Chart); 
-            span[index++] = new TpoInfoItem6(Chart); 
-            span[index++] = new TpoInfoItem7(Chart); 
-            span[index++] = new TpoInfoItem8(Chart); 
-            span[index++] = new TpoInfoItem9(Chart); 
-            span[index++] = new TpoInfoItem10(Chart); 
-            span[index++] = new TpoInfoItem11(Chart); 
-            defaultItems = a; 
-            // The three showing types share one list instance, so a change to defaultItems shows
+            span[index++] = new TPODateInfoItem(Chart); 
+            span[index++] = new TPOTimeInfoItem(Chart); 
+            span[index++] = new TPOCountInfoItem(Chart); 
+            span[index++] = new TPOValueAreaHighInfoItem(Chart); 
+            span[index++] = new TPOValueAreaLowInfoItem(Chart); 
+            span[index++] = new TPOPocInfoItem(Chart); 
+            span[index++] = new TPOMidPointInfoItem(Chart); 
+            span[index++] = new TPORotationFactorInfoItem(Chart); 
+            span[index++] = new TPOVolumeInfoItem(Chart); 
+            span[index++] = new TPODeltaInfoItem(Chart); 
+            span[index++] = new TPOTradesInfoItem(Chart); 
+            allItems = a; 
+            // The three showing types share one list instance, so a change to allItems shows
             // for all three.
-            itemsByShowingType = new Dictionary<InfoWindowShowingType, List<InfoWindowItems.InfoWindowItem>> { 
-                [InfoWindowShowingType.LastChart] = defaultItems, 
-                [InfoWindowShowingType.IntradayAbsoluteChart] = defaultItems, 
-                [InfoWindowShowingType.TicksAbsoluteChart] = defaultItems, 
+            itemsByShowingType = new Dictionary<InfoWindowShowingType, List<InfoWindowCore.InfoWindowItem>> { 
+                [InfoWindowShowingType.LastChart] = allItems, 
+                [InfoWindowShowingType.IntradayAbsoluteChart] = allItems, 
+                [InfoWindowShowingType.TicksAbsoluteChart] = allItems, 
             }; 
         } 
         protected override InfoWindowData GetInfoWindowData(ChartCashItemSeries cashItemSeries)
@@ -51,7 +52,7 @@ namespace TpoCharts
             // returned unchanged.
             if ((object)Chart is TPOChart tPOChart)
             {
-                a.TPOItem = tPOChart.GetTPOItem();
+                a.TPOItem = tPOChart.GetHoveredProfile();
             } 
             return a;
         }

@@ -162,7 +162,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
         protected override InfoWindowRenderer CreateInfoWindowRenderer()
         {
-            return new TPOChartInfoWindowRenderer(this, MainWindow);
+            return new TpoCharts.TpoInfoWindowRenderer(this, MainWindow);
         }
         /// <summary>
         /// Reports that there is no data to show while blocked by the licence, whatever the base
