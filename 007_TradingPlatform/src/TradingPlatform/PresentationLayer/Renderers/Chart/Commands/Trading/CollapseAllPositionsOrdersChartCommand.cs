@@ -24,7 +24,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading
         {
             // The query is enumerated twice, once for the reference panel and once to apply the
             // state.
-            var res = _chart.EvnorixChartTradingToolsRenderer.AllTools.OfType<PositionOrdersTool>();
+            var res = _chart.EvnorixChartTradingToolsRenderer.AllTools.OfType<TradingToolViewBase>();
             var first = res.FirstOrDefault();
             if (first == null)
                 return;
