@@ -8,8 +8,12 @@ namespace TradingPlatform.BusinessLayer
 
     public partial class SettingItemRelation
     {
-        /// <summary>A relation that shows the dependent setting while the condition holds (the TPO chart's settings).</summary>
-        public SettingItemRelation(Dictionary<string, IEnumerable<object>> dependencies, SettingItemRelationCondition condition)
+        /// <summary>
+        /// A relation that shows the dependent setting while the condition holds (the TPO chart's settings); with
+        /// <paramref name="showsItem"/> false it enables it instead. (The flag also keeps calls that pass null for the
+        /// delegate, like <c>base(dependencies, null)</c>, on the delegate constructor.)
+        /// </summary>
+        public SettingItemRelation(Dictionary<string, IEnumerable<object>> dependencies, SettingItemRelationCondition condition, bool showsItem = true)
             : this(dependencies)
         {
             this.RelationDelegate = p =>
@@ -19,7 +23,11 @@ namespace TradingPlatform.BusinessLayer
                 foreach (var parent in parents)
                     values[parent.Name] = parent.Value;
                 var settings = new List<SettingItem>(parents) { p.DependentItem };
-                p.DependentItem.Visible = condition(values, p.DependentItem, settings);
+                bool holds = condition(values, p.DependentItem, settings);
+                if (showsItem)
+                    p.DependentItem.Visible = holds;
+                else
+                    p.DependentItem.Enabled = holds;
                 return true;
             };
         }
