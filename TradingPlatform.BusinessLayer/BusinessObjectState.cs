@@ -20,4 +20,7 @@ public enum BusinessObjectState
     // the chart renderers' names (h/chartE): a symbol of a live connection; one no longer served
     Connected = Real,
     Closed = Deleted,
+    // the TPO chart's names (h/chartb): a symbol being removed, a symbol still being built
+    PendingDelete = 50,
+    Building = 51,
 }

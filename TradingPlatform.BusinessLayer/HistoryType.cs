@@ -33,4 +33,6 @@ public enum HistoryType
     Depth = 9, // the alert lines' market-depth charts (h/chartD)
     News = 10, // the alert lines' news charts (h/chartD)
     AskBid = BidAsk, // the chart alerts' name (h/chartE)
+    // the TPO chart's name (h/chartb)
+    UpDown = 120,
 }

@@ -39,4 +39,6 @@ public enum NettingType
     // the copy-trading panel's names (lct): one net position, an opposite order reduces it
     NetOpposite = OnePosition,
     NetOppositeTarget = OnePosition,
+    // the chart's break-even command's name (h/chartb)
+    PartialNetting = 140,
 }

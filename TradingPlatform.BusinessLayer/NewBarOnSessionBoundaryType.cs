@@ -6,4 +6,6 @@ public enum NewBarOnSessionBoundaryType
     None,
     SessionBoundary,
     OnSessionChange = SessionBoundary, // the chart model's name (h/chartE)
+    // the TPO chart's name (h/chartb)
+    Close = 10,
 }

@@ -31,4 +31,6 @@ public enum SymbolVolumeType
     // the chart renderers' names (h/chartE): volume in the quote currency; the total of all volume kinds
     Quote = Currency,
     Total = 6,
+    // the chart's volume command's name (h/chartb): a symbol without volume
+    None = 50,
 }

@@ -59,4 +59,7 @@ public enum VisibilityMode
     HideItem = Hidden,
     CustomOnly = Advanced,
     Layout = 50,
+    // the TPO chart's names (h/chartb): its saved vertical-scale bounds, its read-only row-size setting
+    Manual = 300,
+    ReadOnly = 301,
 }

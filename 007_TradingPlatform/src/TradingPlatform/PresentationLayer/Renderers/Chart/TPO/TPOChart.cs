@@ -1,3 +1,4 @@
+using TPOTimeScale;
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -151,17 +152,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
         protected override ChartSpreadRenderer InitializeSpreadRenderer()
         {
-            return new TPOChartSpreadRenderer(this);
+            return new DefaultChartSpreadRenderer(this);
         }
 
         protected override ChartTimeSeparatorsRenderer InitializeTimeSeparatorsRenderer(ChartTimeScaleRendererSettings settings)
         {
-            return new TPOChartTimeSeparatorsRenderer(this, settings);
+            return new ChartTPOTimeSeparatorsRenderer(this, settings);
         }
 
         protected override InfoWindowRenderer CreateInfoWindowRenderer()
         {
-            return new TPOChartInfoWindowRenderer(this, MainWindow);
+            return new TpoCharts.TpoInfoWindowRenderer(this, MainWindow);
         }
         /// <summary>
         /// Reports that there is no data to show while blocked by the licence, whatever the base
@@ -502,14 +503,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
                 VolumeAnalysisRenderersSet.ExternalVolumeAnalysisRequest = newRequestVolumeAnalysisData;
                 if (newRequestVolumeAnalysisData)
                 {
-                    VolumeAnalysisRenderersSet.ReLoadVolumeInformation(false, false);
+                    VolumeAnalysisRenderersSet.CreateCalculationProgress(false, false);
                 }
                 else
                 {
                     // When the need goes away, both the shared volume data and the profiles'
                     // cached volume info are dropped. This keeps them from holding data that is no
                     // longer shown.
-                    VolumeAnalysisRenderersSet.ClearVolumeInformation();
+                    VolumeAnalysisRenderersSet.ReleaseCalculationProgressIfNotRequired();
                     if(cashItem is TPOChartCasheItem cash)
                     {
                         cash.ClearVolumeInfoCache();

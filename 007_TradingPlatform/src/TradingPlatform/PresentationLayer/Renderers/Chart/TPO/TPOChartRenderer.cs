@@ -1409,7 +1409,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
         if (this.TPOChartSettings.ShowInitialBalance)
         {
-            if (this.TPOChartSettings.InitialBalanceStyle == TPOChartInitialBalanceStyle.Background)
+            if (this.TPOChartSettings.InitialBalanceStyle == TPOChartInitialBalanceStyle.Area)
             {
                 if (!this.TPOChartSettings.InitialBalanceColor.Color.IsEmpty)
                 {
@@ -1673,7 +1673,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
         if (this.TPOChartSettings.ShowOpenMarkers)
         {
-            if (this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.None || this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.MarkerOutside)
+            if (this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.Marker || this.TPOChartSettings.OpenMarkersType == TPOChartMarkerType.MarkerOutside)
             {
                 if (type.HasFlag(TPOChartLetterType.OpenOfProfile))
                 {
@@ -1699,7 +1699,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
         if (this.TPOChartSettings.ShowCloseMarkers)
         {
-            if (this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.None || this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.MarkerOutside)
+            if (this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.Marker || this.TPOChartSettings.CloseMarkersType == TPOChartMarkerType.MarkerOutside)
             {
                 if (type.HasFlag(TPOChartLetterType.CloseOfProfile))
                 {
@@ -1722,7 +1722,7 @@ public class TPOChartRenderer : ChartBaseRenderer
         }
 
         // Each bar marker: a strip at the bottom of the cell, 4 pixels high (2 pixels for small cells).
-        if (this.TPOChartSettings.EachBarMarkersType == TPOChartMarkerType.None)
+        if (this.TPOChartSettings.EachBarMarkersType == TPOChartMarkerType.Marker)
         {
             if (this.TPOChartSettings.ShowMarkerOnEachBar == TPOChartBarPriceType.Open && type.HasFlag(TPOChartLetterType.OpenOfBar) ||
                 this.TPOChartSettings.ShowMarkerOnEachBar == TPOChartBarPriceType.Close && type.HasFlag(TPOChartLetterType.CloseOfBar) ||
@@ -2268,7 +2268,7 @@ public class TPOChartRenderer : ChartBaseRenderer
 
     private void Reset(NativeMenuItem item)
     {
-        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.RecalculateProfiles();
+        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.RecalculateProfiles(true);
         _chart.RedrawBuffer();
     }
 
@@ -2289,7 +2289,7 @@ public class TPOChartRenderer : ChartBaseRenderer
         if (cashItem.AllowSplitByBar(CurrentHoveredBarIndex) == null)
             return;
 
-        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(CurrentHoveredBarIndex, continuous: continious);
+        (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(CurrentHoveredBarIndex, continious: continious);
         _chart.RedrawBuffer();
 
         if (HoveredProfile != null)
@@ -2362,7 +2362,7 @@ public class TPOChartRenderer : ChartBaseRenderer
     {
         if (HoveredProfile != null && HoveredProfile.prevMergeBarIndex >= 0)
         {
-            (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(HoveredProfile.prevMergeBarIndex, continuous: false);
+            (_chart.MainCashItemSeries?.CashItem as TPOChartCasheItem)?.SplitByBar(HoveredProfile.prevMergeBarIndex, continious: false);
             _chart.RedrawBuffer();
             // The undo point is cleared after use, so an undo runs only once per merge.
             HoveredProfile.prevMergeBarIndex = -1;
