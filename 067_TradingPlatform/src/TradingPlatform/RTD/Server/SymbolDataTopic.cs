@@ -58,8 +58,8 @@ internal abstract class SymbolDataTopic<T> : DataTopic
 				}
 				if (symbol != null)
 				{
-					SendUpdate();
 					Subscribe();
+					SendUpdate();
 				}
 			}
 			catch (ArgumentException ex)
