@@ -16,6 +16,9 @@ using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades;
 using Strings = g.qf;
+using PowerTradesColliders;
+using PowerTradesSelection;
+using HistoryAggregationPowerTradesParameters = TradingPlatform.BusinessLayer.PowerTrades.PowerTradesParameters;
 
 namespace 냣;
 
@@ -149,7 +152,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 		settings.OnPowerTradesEnabledChanged += OnEnabledChanged;
 	}
 
-	public void 낿(Graphics g, ChartWindow activeChartWindow, out 난.난냯 hoveredArea)
+	public void 낿(Graphics g, ChartWindow activeChartWindow, out AreaWithRadius hoveredArea)
 	{
 		hoveredArea = null;
 		if (!IsLoadedSuccessfully)
@@ -165,8 +168,8 @@ internal class 냣냞 : IThemeChanged, IDisposable
 			{
 				continue;
 			}
-			area.낒납냮 = RectangleF.Empty;
-			area.낒납냄 = CreateCollider(settings.DisplayMode);
+			area.m_rectangle = RectangleF.Empty;
+			area.m_collider = CreateCollider(settings.DisplayMode);
 			// Areas lying wholly left of the first visible bar are skipped, but their rectangle
 			// and collider were reset above, so they stop responding to the mouse.
 			if (area.Data.LeftTime.Ticks < chartCashItemSeriesCacheScreenData.Time && area.Data.RightTime.Ticks < chartCashItemSeriesCacheScreenData.Time)
@@ -206,22 +209,22 @@ internal class 냣냞 : IThemeChanged, IDisposable
 			// Height is at least 1 pixel, so a zone whose min and max price are equal still gets
 			// drawn. It is drawn as a line.
 			float height = Math.Max(1f, num5 - num4);
-			area.낿(num2, num4, num3 - num2, height);
+			area.SetRectangle(num2, num4, num3 - num2, height);
 			var (pen, brush) = settings.ActiveColoringMode.GetStyle(area);
-			float num6 = area.낒납냮.Left + area.낒납냮.Width / 2f;
-			float num7 = area.낒납냮.Bottom - area.낒납냮.Height / 2f;
+			float num6 = area.m_rectangle.Left + area.m_rectangle.Width / 2f;
+			float num7 = area.m_rectangle.Bottom - area.m_rectangle.Height / 2f;
 			if (settings.DisplayMode == PowerTradesDisplayMode.TradesArea)
 			{
 				// The rectangle collider takes the centre first, then x, y, width and height.
-				area.낒납냄.UpdateCollider(new float[6] { num6, num7, num2, num4, num3 - num2, height });
-				if (area.낒납냮.Height <= 1f)
+				area.m_collider.UpdateCollider(new float[6] { num6, num7, num2, num4, num3 - num2, height });
+				if (area.m_rectangle.Height <= 1f)
 				{
-					g.DrawLine(pen, area.낒납냮.Left, area.낒납냮.Top, area.낒납냮.Right, area.낒납냮.Top);
+					g.DrawLine(pen, area.m_rectangle.Left, area.m_rectangle.Top, area.m_rectangle.Right, area.m_rectangle.Top);
 				}
 				else
 				{
-					g.DrawRectangle(pen, area.낒납냮.X, area.낒납냮.Y, area.낒납냮.Width, area.낒납냮.Height);
-					g.FillRectangle(brush, area.낒납냮);
+					g.DrawRectangle(pen, area.m_rectangle.X, area.m_rectangle.Y, area.m_rectangle.Width, area.m_rectangle.Height);
+					g.FillRectangle(brush, area.m_rectangle);
 				}
 			}
 			else
@@ -234,10 +237,10 @@ internal class 냣냞 : IThemeChanged, IDisposable
 				g.MeasureString(text, settings.ValueFont);
 				g.DrawString(text, settings.ValueFont, settings.ValueTextBrush, num6, num7, centerStringFormat);
 			}
-			if (chartWindow.lastMouseMoveArgs != null && area.낒납냄.CheckCollision(((NativeMouseEventArgs)chartWindow.lastMouseMoveArgs).Location) && area.낒납냄.InternalRadius < num)
+			if (chartWindow.lastMouseMoveArgs != null && area.m_collider.CheckCollision(((NativeMouseEventArgs)chartWindow.lastMouseMoveArgs).Location) && area.m_collider.InternalRadius < num)
 			{
-				num = area.낒납냄.InternalRadius;
-				hoveredArea = new 난.난냯(area, area.낒납냄.InternalRadius);
+				num = area.m_collider.InternalRadius;
+				hoveredArea = new AreaWithRadius(area, area.m_collider.InternalRadius);
 			}
 		}
 	}
@@ -252,7 +255,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 		if (settings.DisplayMode == PowerTradesDisplayMode.Circle)
 		{
 			RectangleF rectangleF = new RectangleF(centerX - val, centerY - val, val * 2f, val * 2f);
-			powerTradesArea.낒납냄.UpdateCollider(new float[3] { centerX, centerY, val });
+			powerTradesArea.m_collider.UpdateCollider(new float[3] { centerX, centerY, val });
 			g.FillEllipse(brush, rectangleF);
 			g.DrawEllipse(pen, rectangleF);
 		}
@@ -261,9 +264,9 @@ internal class 냣냞 : IThemeChanged, IDisposable
 			// The side is val × √2, so a square of size 10 has sides of about 14.14.
 			float num = (float)(val * 1.41421356);
 			RectangleF rectangleF2 = new RectangleF(centerX - num / 2f, centerY - num / 2f, num, num);
-			powerTradesArea.낒납냄.UpdateCollider(new float[6] { centerX, centerY, rectangleF2.X, rectangleF2.Y, rectangleF2.Width, rectangleF2.Height });
+			powerTradesArea.m_collider.UpdateCollider(new float[6] { centerX, centerY, rectangleF2.X, rectangleF2.Y, rectangleF2.Width, rectangleF2.Height });
 			g.FillRectangle(brush, rectangleF2);
-			g.DrawRectangle(pen, rectangleF2);
+			g.DrawRectangle(pen, rectangleF2.X, rectangleF2.Y, rectangleF2.Width, rectangleF2.Height);
 		}
 		else
 		{
@@ -280,7 +283,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 			PointF pointF3 = new PointF(centerX + num2 / 2f, centerY + num3);
 			// The triangle collider takes the radius first, then the centre, then the three
 			// vertices in drawing order.
-			powerTradesArea.낒납냄.UpdateCollider(new float[9] { val, centerX, centerY, pointF.X, pointF.Y, pointF2.X, pointF2.Y, pointF3.X, pointF3.Y });
+			powerTradesArea.m_collider.UpdateCollider(new float[9] { val, centerX, centerY, pointF.X, pointF.Y, pointF2.X, pointF2.Y, pointF3.X, pointF3.Y });
 			g.FillPolygon(brush, array = new PointF[3] { pointF, pointF2, pointF3 });
 			g.DrawPolygon(pen, array);
 		}
@@ -322,27 +325,27 @@ internal class 냣냞 : IThemeChanged, IDisposable
 			SizeF sizeF = g.MeasureString(text, settings.InfoContainerSettings.Font);
 			// The label is centred horizontally on the part of the area that is visible inside the
 			// client rectangle.
-			float left = ((area.낒납냮.Left < activeChartWindow.ClientRectangle.Left) ? activeChartWindow.ClientRectangle.Left : area.낒납냮.Left);
-			float num = ((area.낒납냮.Right > activeChartWindow.ClientRectangle.Right) ? activeChartWindow.ClientRectangle.Right : area.낒납냮.Right);
+			float left = ((area.m_rectangle.Left < activeChartWindow.ClientRectangle.Left) ? activeChartWindow.ClientRectangle.Left : area.m_rectangle.Left);
+			float num = ((area.m_rectangle.Right > activeChartWindow.ClientRectangle.Right) ? activeChartWindow.ClientRectangle.Right : area.m_rectangle.Right);
 			float x = left + (num - left) / 2f;
 			float y = 0f;
 			// The label sits above the area when its top is on screen, otherwise below it. When
 			// both top and bottom are off screen, y is still 0 at the check, so the method returns
 			// and no label is drawn.
-			if (area.낒납냮.Top > activeChartWindow.ClientRectangle.Top)
+			if (area.m_rectangle.Top > activeChartWindow.ClientRectangle.Top)
 			{
-				y = area.낒납냮.Top - sizeF.Height / 2f;
+				y = area.m_rectangle.Top - sizeF.Height / 2f;
 			}
 			else
 			{
-				if (!(area.낒납냮.Bottom < activeChartWindow.ClientRectangle.Bottom))
+				if (!(area.m_rectangle.Bottom < activeChartWindow.ClientRectangle.Bottom))
 				{
 					if (y == 0f)
 					{
 						return;
 					}
 				}
-				y = area.낒납냮.Bottom + sizeF.Height / 2f;
+				y = area.m_rectangle.Bottom + sizeF.Height / 2f;
 			}
 			var (pen, _) = settings.ActiveColoringMode.GetStyle(area);
 			Rectangle rect = new Rectangle((int)(x - sizeF.Width / 2f), (int)(y - sizeF.Height / 2f), (int)sizeF.Width, (int)sizeF.Height);
@@ -421,7 +424,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 				HistoryRequestParameters historyRequestParameters = new HistoryRequestParameters();
 				HistoryAggregationPowerTradesParameters historyAggregationPowerTradesParameters = new HistoryAggregationPowerTradesParameters
 				{
-					TimeInterval = settings.TimeInterval,
+					TimeInterval = (int)settings.TimeInterval,
 					MinTradeVolume = settings.MinTradeVolume,
 					MaxTradeVolume = settings.MaxTradeVolume,
 					MinZoneHeight = settings.MinZoneHeight,
@@ -430,7 +433,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 					BasisRatioFilter = settings.BasisRatioFilter,
 					FilteringVolumeBySamePrice = settings.FilteringVolumeBySamePrice,
 					TotalVolume = settings.TotalVolume,
-					BasisVolumeInterval = settings.BasisVolumeInterval
+					BasisVolumeInterval = (int)settings.BasisVolumeInterval
 				};
 				// A custom tick size of NaN or zero is passed as null.
 				historyAggregationPowerTradesParameters.CustomTickSize = (CustomTickSize.IsNanOrDefault() ? null : new double?(CustomTickSize));
@@ -438,7 +441,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 				historyAggregationPowerTradesParameters.DeltaCalculationType = settings.DeltaCalculationType;
 				historyRequestParameters.Aggregation = new HistoryAggregationPowerTrades(historyAggregationPowerTradesParameters);
 				historyRequestParameters.FromTime = timeLeft;
-				((RequestParameters)historyRequestParameters).CancellationToken = token;
+				historyRequestParameters.CancellationToken = token;
 				historyRequestParameters.SessionsContainer = settings.CustomSessionContainer;
 				HistoricalData history = symbol.GetHistory(historyRequestParameters);
 				for (int i = 0; i < history.Count; i++)
@@ -510,7 +513,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 					MessengerMessage messengerMessage = new MessengerMessage();
 					messengerMessage.Title = $"{Strings.냭냻()}{CurrentSymbol}{Strings.냬()}";
 					messengerMessage.Text = text;
-					telegram.SendMessage(messengerMessage);
+					telegram.SendMessage(messengerMessage, CancellationToken.None);
 				}
 			}
 		}
@@ -611,9 +614,9 @@ internal class 냣냞 : IThemeChanged, IDisposable
 	{
 		return displayMode switch
 		{
-			PowerTradesDisplayMode.Circle => default(냣넄), 
-			PowerTradesDisplayMode.Triangle => new 냣냮(), 
-			_ => default(냣냼), 
+			PowerTradesDisplayMode.Circle => default(CircleCollider), 
+			PowerTradesDisplayMode.Triangle => new TriangleCollider(), 
+			_ => default(RectangleCollider), 
 		};
 	}
 

@@ -59,7 +59,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
 
         public string Id { get; }
 
-        public SettingItemRelationVisibility Relation { get; set; }
+        public SettingItemRelation Relation { get; set; }
 
         public SettingItemSeparatorGroup SeparatorGroup { get; set; }
 
@@ -198,7 +198,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
             return field.ToString().Contains("Delta", StringComparison.Ordinal) ? this.deltaColoringSetting : this.volumeColoringSetting;
         }
 
-        public List<SettingItem> GetTypedSettings(SettingItemRelationVisibility volumeRelation, SettingItemRelationVisibility deltaRelation, SettingItemRelationVisibility none, SettingItemSeparatorGroup separatorGroup)
+        public List<SettingItem> GetTypedSettings(SettingItemRelation volumeRelation, SettingItemRelation deltaRelation, SettingItemRelation none, SettingItemSeparatorGroup separatorGroup)
         {
             this.volumeColoringSetting.Relation = volumeRelation;
             this.volumeColoringSetting.SeparatorGroup = separatorGroup;
@@ -279,9 +279,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
     }
 
     /// <summary>The user's custom level colouring of a profile content or of cluster cells.</summary>
-    internal class CustomColoringManager : ColoringManagerBase
+    internal partial class CustomColoringManager : ColoringManagerBase
     {
-        public List<SettingItem> CreateSettings(SettingItemRelationVisibility valueRelation, SettingItemRelationVisibility deltaRelation, SettingItemRelationVisibility none, SettingItemSeparatorGroup separatorGroup)
+        public List<SettingItem> CreateSettings(SettingItemRelation valueRelation, SettingItemRelation deltaRelation, SettingItemRelation none, SettingItemSeparatorGroup separatorGroup)
             => this.GetTypedSettings(valueRelation, deltaRelation, none, separatorGroup);
 
         public void ApplySettings(IList<SettingItem> value, out bool alertsChanged) => this.UpdateSettings(value, out alertsChanged);

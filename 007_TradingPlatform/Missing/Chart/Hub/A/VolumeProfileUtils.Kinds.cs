@@ -41,6 +41,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
         public static string GetStringValue(double value, VolumeAnalysisField field, Symbol symbol, IFormattedValueProvider provider) =>
             GetSymbolVolumeDepth(value, field, symbol, provider);
 
+        /// <summary>The obfuscated name the ruler's metrics call the same formatting by (not a string accessor: it
+        /// formats the summed value of a field for the symbol).</summary>
+        public static string 낿(double value, VolumeAnalysisField field, Symbol symbol, IFormattedValueProvider provider) =>
+            GetSymbolVolumeDepth(value, field, symbol, provider);
+
         public static VolumeAnalysisDataType GetDataType(VolumeAnalysisField field) => GetFieldType(field) switch
         {
             VolumeAnalysisFieldGroup.Volume => VolumeAnalysisDataType.Volume,

@@ -797,11 +797,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 float barX = (float)(curX + leftBorder);
                 float eventsX = barX;
-                if (item.VolumeAnalysisData != null)
+                if (item.volumeAnalysisData != null)
                 {
                     imbalanceDataManager.ZeroAndUnfinishedImbalances.TryGetValue(item.Time, out var barImbalances);
 
-                    DrawVA(gr, window, updatedBarWidth, levelHeight, scX, barStickWidth, barX, high, item.VolumeAnalysisData, barImbalances, eventsData, m, o, item.Time, item.TimeRight, out eventsX);
+                    DrawVA(gr, window, updatedBarWidth, levelHeight, scX, barStickWidth, barX, high, new ClusterChartHistoryItemData(item.volumeAnalysisData, item.Time, CurrentSymbol), barImbalances, eventsData, m, o, item.Time, item.TimeRight, out eventsX);
                 }
 
                 if (!ticksPrice)

@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// Shared settings for the volume analysis overlays. Every assignment through a property setter
     /// raises ReloadRequired, even when the value is unchanged.
     /// </summary>
-    public class VolumeAnalysisRenderersGeneralSettings : ICustomizable
+    public partial class VolumeAnalysisRenderersGeneralSettings : ICustomizable
     {
         private double lotFilter;
         public double FilteredValue

@@ -2914,7 +2914,7 @@ public class VolumeProfileRenderer
                 rectangle.Y += pen.Width / 2;
 
                 if (rectangle.Height > 1 && rectangle.Width > 1)
-                    graphics.DrawRectangle(pen, rectangle);
+                    graphics.DrawRectangle(pen, rectangle.X, rectangle.Y, rectangle.Width, rectangle.Height);
             }
         }
     }

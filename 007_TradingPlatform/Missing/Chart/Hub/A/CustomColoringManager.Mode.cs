@@ -1,0 +1,20 @@
+// Chart centre (h/chartA): the custom level colouring's mode the cluster chart asks (absent from the repository; its
+// obfuscated generation src/_/VolumeProfileColoring.cs keeps the same two modes, the value-driven one by default): a
+// level's selected colour as it is, or lightened by the value against the extreme.
+namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
+{
+    internal static class VolumeProfileAnalysisCustomLevelColoringMode
+    {
+        public enum CustomLevelColoringMode
+        {
+            SelectedColor,
+            SelectedColorChangeByLevelValue,
+        }
+    }
+
+    internal partial class CustomColoringManager
+    {
+        public VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode ColoringModeType { get; set; }
+            = VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode.SelectedColorChangeByLevelValue;
+    }
+}
