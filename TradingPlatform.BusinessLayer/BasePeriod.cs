@@ -15,4 +15,6 @@ public enum BasePeriod
     Range = 100,
     Session = 101,
     Custom = 102,
+    // the TPO chart's separators (h/chartBE): the bound below which a profile period shows session separators
+    Min4 = 103,
 }

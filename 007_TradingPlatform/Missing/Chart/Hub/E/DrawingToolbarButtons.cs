@@ -13,6 +13,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ChartTools;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings;
+using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 using TradingPlatform.PresentationLayer.Renderers.Chart.ToolbarToolTypes;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

@@ -26,7 +26,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 	/// One bar as drawn on screen: prices, volumes, calendar parts and separator flags, plus
 	/// optional cluster, profile and volume-analysis data.
 	/// </summary>
-	public class ChartCashItemSeriesCacheScreenData
+	public partial class ChartCashItemSeriesCacheScreenData
 	{
 		private IHistoryItem historyItem;
 		private IndicatorBarAppearance barAppearance;

@@ -886,7 +886,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                         if (item.volumeAnalysisData != null && chart.VolumeAnalysisRenderersSet.ClusterVisible)
                         {
-                            item.volumeAnalysisDataPointsOfInterest = new ClusterPointOfInterestProcessor(item.volumeAnalysisData)
+                            item.volumeAnalysisDataPointsOfInterest = new global::ImbalanceData.ClusterBarData(item.volumeAnalysisData)
                             {
                                 Symbol = chart.Model.Symbol
                             };

@@ -373,7 +373,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 // One line option is offered for both axes; the setter below copies it to the
                 // price and the time settings alike.
-                settings.Add(new TradingPlatform.BusinessLayer.SettingItemLineOptions(g.qf.넎낰(), new TradingPlatform.BusinessLayer.Utils.LineOptions { Color = TrackPriceColor, LineStyle = TrackPriceStyle, Width = TrackPriceWidth, WithCheckBox = false }, 10)
+                settings.Add(new TradingPlatform.BusinessLayer.SettingItemLineOptions(g.qf.넎낰(), new TradingPlatform.BusinessLayer.LineOptions { Color = TrackPriceColor, LineStyle = TrackPriceStyle, Width = TrackPriceWidth, WithCheckBox = false }, 10)
                 {
                     Text = TradingPlatform.BusinessLayer.loc.@_(g.qf.낭넆(), null, g.qf.넎냶()),
                     SeparatorGroup = separatorGroup
@@ -453,7 +453,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                     if (internalSettings.TryGetValue(g.qf.넎낰(), out setting))
                     {
-                        TradingPlatform.BusinessLayer.Utils.LineOptions lineOptions = (TradingPlatform.BusinessLayer.Utils.LineOptions)setting.Value;
+                        TradingPlatform.BusinessLayer.LineOptions lineOptions = (TradingPlatform.BusinessLayer.LineOptions)setting.Value;
                         TrackPriceColor = TrackTimeColor = lineOptions.Color;
                         TrackPriceStyle = TrackTimeStyle = lineOptions.LineStyle;
                         TrackPriceWidth = TrackTimeWidth = lineOptions.Width;

@@ -70,7 +70,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             );
             // The button moves up by the info window's height when an info window docked at the
             // bottom reaches horizontally to the button.
-            if (drawingParams.EvnorixChart.InfoWindowRenderer.Docked == Renderers.Chart.InfoWindow.InfoWindowDockingType.Bottom)
+            if (drawingParams.EvnorixChart.InfoWindowRenderer.Docked == InfoWindow.InfoWindowDockingType.Bottom)
             {
                 if (drawingParams.EvnorixChart.InfoWindowRenderer.LastBounds.Right >= this.tobeginRect.X)
                 {

@@ -271,8 +271,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     {
                         // In single-colour mode the plain marker colour is used; otherwise the
                         // colour follows the direction of the last VWAP item.
-                        var clr = this.settings.VwapLineDrawingMode == VwapLineDrawingMode.SingleColour ? this.settings.SettingsPriceMarkerColor :
-                              this.vwapLoader.LastVwapItem.Direction == VwapDirection.Up ? this.settings.SettingsUpTrendPriceMarkerColor : this.settings.SettingsDownTrendPriceMarkerColor;
+                        var clr = this.settings.VwapLineDrawingMode == VwapDrawingMode.PriceLine ? this.settings.VwapLineBrush :
+                              this.vwapLoader.LastVwapItem.Direction == VwapDirection.Up ? this.settings.VwapPositiveLineBrush : this.settings.VwapNegativeLineBrush;
 
                         var pointer = GetDrawingPricePointer(this.vwapLoader.LastVwapItem.Value,
                             this.chart.mainPriceRenderer.cashSettings.DataType, clr, stringFormat);
@@ -321,7 +321,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public override void ThemeChanged(bool applyToTable)
         {
             base.ThemeChanged(applyToTable);
-            this.settings.OnThemeChanged();
+            this.settings.SetStyles();
         }
 
         /// <summary>
@@ -676,7 +676,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     break;
                 case ChartCashItemSeriesDataType.Relative:
                     value = this.chart.mainPriceRenderer.cashSettings.relativeDataConverter.Calculate(preValue);
-                    tag = preValue.ToString(CurrentChart.LANG_PF2) + " %";
+                    tag = preValue.ToString("F2") + " %";
                     break;
                 case ChartCashItemSeriesDataType.Log:
                     tag = this.CurrentSymbol.FormatPrice(preValue);

@@ -92,7 +92,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 // The selector omits None and open interest here, and GetLocalizedSettings swaps
                 // in a list for a given volume type.
-                var fieldValues = VolumeProfileUtils.GetLocalizedVAFieldTypes(default(SymbolVolumeType), includeNone: false, includeOI: false, includeShowAlerts: true, includeHideAlerts: false);
+                var fieldValues = VolumeProfileUtils.GetLocalizedVAFieldTypes(default(SymbolVolumeType), includeCumulativeDelta: false, includeOpenInterest: false, includeBuySellVolume: true, includeMinAndMaxDeltas: false);
 
                 // Delta and CumulativeDelta are kept apart: they form the negative-delta group and
                 // are taken out of the delta group below.
@@ -178,7 +178,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // Replaces the Field choices with a list for the given volume type, now including None
             // and optionally open interest.
             if (settings.GetItemByName(nameof(Field)) is SettingItemSelectorLocalized setting)
-                setting.Items = VolumeProfileUtils.GetLocalizedVAFieldTypes(volumeType, includeNone: true, includeOI, includeShowAlerts: true, includeHideAlerts: false);
+                setting.Items = VolumeProfileUtils.GetLocalizedVAFieldTypes(volumeType, includeCumulativeDelta: true, includeOI, includeBuySellVolume: true, includeMinAndMaxDeltas: false);
 
             return settings;
         }

@@ -455,7 +455,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 					SeparatorGroup = priceLineSeparatorGroup,
 				});
 
-				settings.Add(new SettingItemLineOptions(UniqueId + nameof(PriceLineStyle), new Utils.LineOptions()
+				settings.Add(new SettingItemLineOptions(UniqueId + nameof(PriceLineStyle), new TradingPlatform.BusinessLayer.LineOptions()
 				{
 					Width = PriceLineWidth,
 					LineStyle = PriceLineStyle,
@@ -624,7 +624,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 					}
 
 					if (dict.TryGetValue(UniqueId + nameof(PriceLineStyle), out item)
-						&& item.Value is Utils.LineOptions tpHighwayLineOptions)
+						&& item.Value is TradingPlatform.BusinessLayer.LineOptions tpHighwayLineOptions)
 					{
 						// Width is applied before style. Each of these setters rebuilds both pens
 						// when its value changes, so a change to both values builds the pens

@@ -2,7 +2,7 @@ using System.Drawing;
 
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.View.TradingTools.Controls
 {
-    internal class ChangableToggleButtonController : ButtonController
+    internal partial class ChangableToggleButtonController : ButtonController
     {
         bool isToggle;
         public bool IsToggle

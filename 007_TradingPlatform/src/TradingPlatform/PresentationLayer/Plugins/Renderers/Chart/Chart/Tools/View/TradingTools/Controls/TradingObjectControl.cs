@@ -235,7 +235,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
             this.closeGlyphController.EdgeFilter = RectangleEdgeFilter.TopRight | RectangleEdgeFilter.BottomRight;
             this.closeGlyphController.DrawTextOnHover = true;
 
-            this.ocoGlyphController.Text = TradingProtocols.PresentationLayer.Renderers.Chart.OrderIcon.GroupFontChar.ToString();
+            this.ocoGlyphController.Text = TradingPlatform.PresentationLayer.Renderers.Chart.OrderIcon.GroupFontChar.ToString();
             priceController.EdgeFilter = RectangleEdgeFilter.All;
         }
 
