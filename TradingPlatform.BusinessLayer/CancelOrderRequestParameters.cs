@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A request to cancel a working order.</summary>
-public partial class CancelOrderRequestParameters : RequestParameters
+public partial class CancelOrderRequestParameters : TradingRequestParameters
 {
     private string orderId;
 

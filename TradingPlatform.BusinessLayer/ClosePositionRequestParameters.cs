@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A request to close a position, wholly or the given quantity.</summary>
-public partial class ClosePositionRequestParameters : RequestParameters
+public partial class ClosePositionRequestParameters : TradingRequestParameters
 {
     private string positionId;
 

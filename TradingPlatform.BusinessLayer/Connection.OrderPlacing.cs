@@ -21,10 +21,15 @@ public partial class Connection
 
     private void OnRequest(RequestParameters parameters)
     {
+        if (parameters is TradingRequestParameters { ConnectionId: null } tradingRequest)
+            tradingRequest.ConnectionId = this.Id;
         this.NewRequest?.Invoke(this, new RequestEventArgs(parameters));
         Core.Instance.OnNewRequest(this, parameters);
     }
 
     private void OnPerformedRequest(RequestParameters parameters, object result)
-        => this.NewPerformedRequest?.Invoke(this, new PerformedRequestEventArgs(parameters, result));
+    {
+        this.NewPerformedRequest?.Invoke(this, new PerformedRequestEventArgs(parameters, result));
+        Core.Instance.OnNewPerformedRequest(this, parameters, result);
+    }
 }

@@ -199,7 +199,10 @@ public partial class Connection
                     this.OnMessageNews(news);
                     break;
                 case MessageDealTicket dealTicket:
-                    Core.Instance.Loggers.Log($"{dealTicket.Header}: {dealTicket.Text}", LoggingLevel.Info, this.Name);
+                    Core.Instance.PushDealTicket(new DealTicket { Header = dealTicket.Header, Description = dealTicket.Text, Type = dealTicket.DealTicketType, DateTime = dealTicket.Time == default ? DateTime.UtcNow : dealTicket.Time, ConnectionId = this.Id });
+                    break;
+                case MessageTradingSignal tradingSignal:
+                    Core.Instance.OnMessageTradingSignal(this, tradingSignal);
                     break;
             }
 

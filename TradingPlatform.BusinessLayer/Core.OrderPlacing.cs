@@ -35,7 +35,7 @@ public sealed partial class Core
 
     /// <summary>Shows the user a notice (kept in the application's log).</summary>
     public void PushDealTicket(string header, string text, DealTicketType type)
-        => this.Loggers.Log($"{header}: {text}", type == DealTicketType.Info ? LoggingLevel.Info : LoggingLevel.Error);
+        => this.PushDealTicket(new DealTicket { Header = header, Description = text, Type = type });
 
     /// <summary>Raises an alert for the user (kept in the application's log).</summary>
     public void Alert(string message)

@@ -20,8 +20,10 @@ public sealed partial class Core
     /// <summary>Shows the user a prepared notice (kept in the application's log as the other notices are).</summary>
     public void PushDealTicket(DealTicket dealTicket)
     {
-        if (dealTicket != null)
-            this.PushDealTicket(dealTicket.Header, dealTicket.Description, dealTicket.Type);
+        if (dealTicket == null)
+            return;
+        this.Loggers.Log($"{dealTicket.Header}: {dealTicket.Description}", IsErrorDealTicket(dealTicket.Type) ? LoggingLevel.Error : LoggingLevel.Info);
+        this.DealTicketReceived?.Invoke(dealTicket);
     }
 
     /// <summary>The program's branding: the branding part found in the program's folder, else the program's own names

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A notice shown to the user (an order rejected, a new version, a licence restriction...), with an action to open.</summary>
-public class DealTicket
+public partial class DealTicket
 {
     public string Id { get; } = Guid.NewGuid().ToString();
     public string Header { get; set; }

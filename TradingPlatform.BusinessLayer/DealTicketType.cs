@@ -12,4 +12,14 @@ public enum DealTicketType
     Licence,
     NewVersion,
     UpdateVersion,
+    // the notification center's kinds (046): order states, trading requests, trading signals
+    Default,
+    Open,
+    Closed,
+    TakeProfit,
+    StopLoss,
+    TradingRequestSent,
+    TradingRequestExecuted,
+    TradingRequestRejected,
+    TradingSignalHit,
 }

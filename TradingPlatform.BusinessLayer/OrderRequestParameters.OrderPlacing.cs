@@ -34,7 +34,7 @@ public abstract partial class OrderRequestParameters
     }
 
     /// <summary>The connection the request goes to: its symbol's, else its account's.</summary>
-    public string ConnectionId => this.Symbol?.ConnectionId ?? this.Account?.ConnectionId;
+    public override string ConnectionId => this.Symbol?.ConnectionId ?? this.Account?.ConnectionId;
 
     /// <summary>The request's order type: the one set, else the symbol's allowed type of OrderTypeId.</summary>
     public OrderType OrderType
@@ -79,7 +79,7 @@ public abstract partial class OrderRequestParameters
     }
 
     /// <summary>A one-line text of the request for logs.</summary>
-    public string Message
+    public override string Message
     {
         get
         {

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// What an order request carries: symbol, account, side, type, prices, quantity and time in force. The symbol's and
 /// account's ids follow the objects where those are set.
 /// </summary>
-public abstract partial class OrderRequestParameters : RequestParameters
+public abstract partial class OrderRequestParameters : TradingRequestParameters
 {
     private string symbolId;
     private string accountId;

@@ -36,4 +36,7 @@ public enum TableConditionType
     LessThanOrEqualTo = LessAndEqual,
     Contain = Contains,
     IsEqual = Equal, // the watchlist's name (h/orders)
+    // the notification center's category filter names (046, h/notif)
+    Equals = Equal,
+    NotEquals = NotEqual,
 }

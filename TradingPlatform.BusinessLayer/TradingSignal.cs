@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 /// A trading signal (orderentry): a ticker to trade, its side and order type, the entry price and the stop and target
 /// prices (NaN or 0 where the signal gives none). An order entry panel opened with a signal builds its order from it.
 /// </summary>
-public class TradingSignal
+public partial class TradingSignal
 {
     public string Ticker { get; set; }
     public Side Side { get; set; }

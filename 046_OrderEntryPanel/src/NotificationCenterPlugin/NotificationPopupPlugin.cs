@@ -1,3 +1,4 @@
+extern alias Host;
 using System;
 using System.Drawing;
 using System.Linq;
@@ -146,7 +147,7 @@ namespace NotificationCenterPlugin
 
 		private void UpdateBounds()
 		{
-			var activeWindowBound = TradingPlatform.PresentationLayer.Application.Instance.SettingsManager.ActiveWindowBound;
+			var activeWindowBound = Host::TradingPlatform.PresentationLayer.Application.Instance.SettingsManager.ActiveWindowBound;
 			// Window spans the active window's height less a 51-pixel strip at the top, e.g. a
 			// height of 1051 gives a 1000-pixel tall popup area.
 			var size = new Size(238, activeWindowBound.Height - 51);

@@ -106,7 +106,7 @@ internal class TradingSignalTableItem : TableItem
         DataObject = this.signal;
     }
 
-    public override (object value, string formattedValue) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
+    public override (object value, string formatted) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
     {
         string formattedValue = null;
 

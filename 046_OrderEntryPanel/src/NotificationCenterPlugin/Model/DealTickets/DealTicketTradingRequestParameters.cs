@@ -1,8 +1,9 @@
+extern alias Host;
 using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
-using Application = TradingPlatform.PresentationLayer.Application;
+using Application = Host::TradingPlatform.PresentationLayer.Application;
 
 namespace NotificationCenterPlugin.Model.DealTickets;
 
