@@ -25,4 +25,5 @@ public enum SettingItemValueChangingBehavior
     Full,
     Partially = 400, // the custom profile's settings: applied in part while editing (h/chartD)
     ApplyOnlyByAction = WithConfirmation, // the chart model's name: applied when the user confirms (h/chartE)
+    WindowChange = WithConfirmation, // the notification center's category filter: applied with the window's changes (h/notif)
 }

@@ -62,4 +62,7 @@ public enum VisibilityMode
     // the TPO chart's names (h/chartb): its saved vertical-scale bounds, its read-only row-size setting
     Manual = 300,
     ReadOnly = 301,
+    // the notification center's names (h/notif): a setting shown but not edited; a group whose items are kept, not shown
+    Disable = DisplayOnly,
+    HideChildren = HiddenInGUI,
 }

@@ -1,3 +1,4 @@
+extern alias Host;
 using NotificationCenterPlugin.Model;
 using NotificationCenterPlugin.Model.DealTickets;
 using NotificationCenterPlugin.ViewControllers;
@@ -209,7 +210,7 @@ namespace NotificationCenterPlugin
             settingsButtonViewController.Initialize();
             settingsButtonViewController.Click += SettingsButtonViewController_Click;
 
-            Application.Instance.UpdatesManager.CheckUpdates();
+            Host::TradingPlatform.PresentationLayer.Application.Instance.UpdatesManager.CheckUpdates();
         }
 
         /// <summary>

@@ -49,5 +49,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         LightButton = Button,
         Checkbox = CheckBox, // the copy-trading panel's name (lct)
         NumericTextBox = NumericSpinner, // the option desk's position cells
+        BUTTON = Button, // the trading signals panel's name (046, h/notif)
     }
 }
