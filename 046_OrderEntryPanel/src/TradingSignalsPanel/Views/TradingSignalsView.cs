@@ -33,10 +33,9 @@ namespace TradingSignalsPanel.Views
             set
             {
                 var oldTradingSignals = tradingSignals;
-                // The incoming sequence is always copied into a new collection, so changes made to
-                // the caller's collection are never seen here. When the comparer finds the items
-                // equal, nothing is rebuilt and the handlers stay as they are.
-                if (!SetValue(ref tradingSignals, new ObservableCollection<TradingSignal>(value), TradingSignalsPanel.ItemsEqualityComparer))
+                // The view model's own collection is kept (not a copy), so the signals it adds and
+                // removes later reach the table through CollectionChanged.
+                if (!SetValue(ref tradingSignals, value))
                     return;
 
                 // The handler moves from the old collection to the new one, so changes to a

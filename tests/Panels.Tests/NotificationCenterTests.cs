@@ -1,0 +1,133 @@
+using System.Drawing;
+using System.Reflection;
+using NotificationCenterPlugin.Model;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Settings.Condition;
+using ConditionItem = TradingPlatform.BusinessLayer.Settings.Condition.ConditionItem;
+using TradingPlatform.PresentationLayer.Plugins;
+using HostApplication = TradingPlatform.PresentationLayer.Application;
+using UpdatesManager = TradingPlatform.PresentationLayer.UpdatesManager;
+using VersionManagerState = TradingPlatform.PresentationLayer.VersionManagerState;
+
+namespace Panels.Tests;
+
+/// <summary>The notification center (h/notif): what the core raises (vendors' notices, trading requests and their
+/// answers, trading signals) becomes its notices, sorted into the user's categories.</summary>
+public class NotificationCenterTests
+{
+    /// <summary>A vendor's message, pushed as the vendor pushes it (through its connection to the core).</summary>
+    internal static void Push(Vendor vendor, Message message)
+        => typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(vendor, new object[] { message });
+
+    /// <summary>Opens the center beside a 300x900 main window. Its Initialize asks 037's updater for updates: the updater
+    /// is set as busy checking first, so no update server is called.</summary>
+    internal static NotificationCenterPlugin.NotificationCenterPlugin OpenCenter()
+    {
+        var updater = HostApplication.Instance.UpdatesManager;
+        typeof(UpdatesManager).GetField("appVersions", BindingFlags.NonPublic | BindingFlags.Instance)!.SetValue(updater, new TradingPlatform.PresentationLayer.AppVersionsFileWrapper());
+        typeof(UpdatesManager).GetProperty(nameof(UpdatesManager.State))!.SetValue(updater, VersionManagerState.CheckingForUpdates);
+        return PanelTests.Open<NotificationCenterPlugin.NotificationCenterPlugin>("NotificationCenterPlugin", new PluginParameters("PARAMETER", new Rectangle(0, 0, 300, 900)));
+    }
+
+    internal static List<string> Shown(Plugin center, string part)
+    {
+        var updates = ((Headless)(object)center.Window.Browser).Updates;
+        lock (updates)
+            return updates.Where(u => u.Id.EndsWith(":" + part) && u.Action == HtmlAction.SetValue).Select(u => u.Value).ToList();
+    }
+
+    [Fact]
+    public void A_vendors_notice_raised_by_the_core_is_listed_unread()
+    {
+        var center = OpenCenter();
+        try
+        {
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Margin call", Text = "Equity below 50%", DealTicketType = DealTicketType.Warning });
+
+            Assert.Contains("Margin call", Shown(center, "title"));
+            Assert.Contains("Equity below 50%", Shown(center, "description"));
+            Assert.Contains("Default", Shown(center, "provider"));
+            Assert.Equal(1, center.UnreadNotificationCount);
+        }
+        finally
+        {
+            center.Dispose();
+        }
+    }
+
+    [Fact]
+    public void A_placed_order_is_told_as_request_sent_then_accepted()
+    {
+        var center = OpenCenter();
+        try
+        {
+            var symbol = TestMarket.AddSymbol("NTF", 1.1, 1.1002);
+            var account = Core.Instance.Accounts.First(a => a.Id == PanelsTestVendor.ACCOUNT_ID);
+            var result = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, Quantity = 1, OrderTypeId = OrderType.Market, TimeInForce = TimeInForce.Day });
+
+            Assert.Equal(TradingOperationResultStatus.Success, result.Status);
+            Assert.Equal(new[] { "Place order request sent", "Place order request accepted" }, Shown(center, "title"));
+            Assert.Contains($"Order id: {result.OrderId}", Shown(center, "description"));
+        }
+        finally
+        {
+            center.Dispose();
+        }
+    }
+
+    [Fact]
+    public void The_first_enabled_custom_category_whose_condition_holds_takes_the_notice()
+    {
+        NotificationCustomCategory Category(string name, int priority, string titlePart) => new()
+        {
+            Name = name,
+            SortIndex = priority,
+            Conditions = new ConditionData
+            {
+                ConditionGroups = { new ConditionSet { ConditionItems = { new ConditionItem { Operand1 = new OperandObjectProperty("Title", ConditionOperandBaseType.String), Operand2 = new OperandCustomString { Value = titlePart }, ConditionType = TableConditionType.Contains } } } }
+            }
+        };
+        var manager = NotificationCenterPlugin.NotificationCenterPlugin.NotificationsManager;
+        var categories = new[] { Category("Low", 5, "REJECTED"), Category("Off", 1, "rejected"), Category("High", 2, "order") };
+        categories[1].Enable = false;
+        foreach (var category in categories)
+            manager.CustomCategories.Add(category);
+        var center = OpenCenter();
+        try
+        {
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Order rejected", Text = "No margin" });
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Rejected", Text = "Session closed" });
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Filled", Text = "1 lot" });
+
+            // "Off" matches first by priority but is disabled; "High" outranks "Low"; case is ignored; no match: default
+            Assert.Equal(new[] { "High", "Low", "Default" }, Shown(center, "provider"));
+        }
+        finally
+        {
+            center.Dispose();
+            foreach (var category in categories)
+                manager.CustomCategories.Remove(category);
+        }
+    }
+
+    [Fact]
+    public void A_category_hidden_from_the_center_drops_its_notices()
+    {
+        var manager = NotificationCenterPlugin.NotificationCenterPlugin.NotificationsManager;
+        var center = OpenCenter();
+        try
+        {
+            manager.DefaultCategory.ShowInNotificationCenter = false;
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Hidden", Text = "-" });
+
+            Assert.Empty(Shown(center, "title"));
+            Assert.Equal(0, center.UnreadNotificationCount);
+        }
+        finally
+        {
+            manager.DefaultCategory.ShowInNotificationCenter = true;
+            center.Dispose();
+        }
+    }
+}
