@@ -130,4 +130,36 @@ public class NotificationCenterTests
             center.Dispose();
         }
     }
+
+    private class Messenger : IMessenger
+    {
+        public readonly List<MessengerMessage> Sent = new();
+        public string Name => KnownMessengers.Telegram;
+        public void SendMessage(MessengerMessage message, CancellationToken token) => this.Sent.Add(message);
+    }
+
+    [Fact]
+    public void A_notice_of_a_category_sent_to_telegram_goes_to_the_messenger_on_the_next_tick()
+    {
+        var manager = NotificationCenterPlugin.NotificationCenterPlugin.NotificationsManager;
+        var messenger = new Messenger();
+        Core.Instance.Messengers.Register(messenger);
+        var center = OpenCenter();
+        try
+        {
+            manager.DefaultCategory.SendToTelegram = true;
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Stop hit", Text = "EURUSD closed" });
+            Assert.Empty(messenger.Sent);
+
+            center.OnAsyncTimer();
+            var sent = Assert.Single(messenger.Sent);
+            Assert.Equal(("Stop hit", "EURUSD closed"), (sent.Title, sent.Text));
+        }
+        finally
+        {
+            manager.DefaultCategory.SendToTelegram = false;
+            Core.Instance.Messengers.Unregister(KnownMessengers.Telegram);
+            center.Dispose();
+        }
+    }
 }
