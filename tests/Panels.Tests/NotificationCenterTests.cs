@@ -162,4 +162,21 @@ public class NotificationCenterTests
             center.Dispose();
         }
     }
+
+    [Fact]
+    public void Saved_settings_bring_back_the_custom_categories_under_their_ids()
+    {
+        var manager = new NotificationsManager { MaxPopupsCount = 2, PopupsPosition = PopupPosition.TopLeft };
+        var category = new NotificationCustomCategory { Name = "Fills", SortIndex = 3, SendToEmail = true };
+        category.Conditions.ConditionGroups.Add(new ConditionSet { ConditionItems = { new ConditionItem { Operand1 = new OperandObjectProperty("Title", ConditionOperandBaseType.String), Operand2 = new OperandCustomString { Value = "filled" }, ConditionType = TableConditionType.Contains } } });
+        manager.CustomCategories.Add(category);
+
+        var restored = new NotificationsManager { Settings = manager.Settings };
+
+        Assert.Equal((2, PopupPosition.TopLeft), (restored.MaxPopupsCount, restored.PopupsPosition));
+        var copy = Assert.Single(restored.CustomCategories);
+        Assert.Equal((category.Id, "Fills", 3, true), (copy.Id, copy.Name, copy.SortIndex, copy.SendToEmail));
+        Assert.True(copy.IsCategoryForNotification(new DealTicket { Header = "Order filled" }));
+        Assert.False(copy.IsCategoryForNotification(new DealTicket { Header = "Order cancelled" }));
+    }
 }
