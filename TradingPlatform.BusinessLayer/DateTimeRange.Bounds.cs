@@ -26,6 +26,8 @@ public enum DateTimeRangeType
     Absolute = Backward,
     // the chart model's range "none": the last deals only, no period back (h/chartE)
     LastDeals = 50,
+    // the week POC line's range: the calendar week holding now (it reads only the week's start) (h/chartD)
+    NextCalendarInterval = Current,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

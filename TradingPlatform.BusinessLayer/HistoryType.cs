@@ -30,7 +30,7 @@ public enum HistoryType
     LastAndVolume = Last,
     MarketDepth = 9,
     BidAskAverage = Midpoint,
-    Depth = 9, // the alert lines' market-depth charts (h/chartD)
+    Depth = 11, // the alert lines' market-depth charts (h/chartD); its own value: the alert maps it apart from MarketDepth
     News = 10, // the alert lines' news charts (h/chartD)
     AskBid = BidAsk, // the chart alerts' name (h/chartE)
     // the TPO chart's name (h/chartb)

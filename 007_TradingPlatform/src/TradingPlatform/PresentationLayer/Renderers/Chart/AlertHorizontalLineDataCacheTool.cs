@@ -692,7 +692,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (chart.Windows.Length <= this.WinNum)
                 return result;
 
-            foreach (var indicatorRenderer in chart.Windows[this.WinNum].IndicatorStorageRenderer.Indicators)
+            foreach (var indicatorRenderer in ((ChartWindow)chart.Windows[this.WinNum]).IndicatorStorageRenderer.Indicators)
             {
                 if (!indicatorRenderer.Visible)
                     continue;

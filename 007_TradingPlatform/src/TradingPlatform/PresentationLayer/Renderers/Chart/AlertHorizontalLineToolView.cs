@@ -51,7 +51,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
         // painted.
         bool switchEnabledHover = this._switchEnabledRectangle.Contains(param.CursorPosition);
         // Hovering the icon turns off line highlighting, so only the icon reacts.
-        bool drawSelect = (this.toolSelection.CurrentState == SelectionState.Hovered || this.toolSelection.CurrentState == SelectionState.Selected && this.IsSelectCheck(param.CursorPosition.X,
+        bool drawSelect = (this.selection.CurrentState == SelectionState.Hovered || this.selection.CurrentState == SelectionState.Selected && this.IsSelectCheck(param.CursorPosition.X,
                                param.CursorPosition.Y, ww.ClientRectangle)) && !switchEnabledHover;
 
         this._alertHorizontalLineDataCacheTool.IsHovered = drawSelect;
@@ -158,7 +158,7 @@ public class AlertHorizontalLineToolView : HorizontalLineToolView
     {
         if (!this.Locked && e.Window != null)
         {
-            bool containsPoints = this.ContainsPoint(e.X, e.Y, e.Window.ClientRectangle);
+            bool containsPoints = this.IsSelectCheck(e.X, e.Y, e.Window.ClientRectangle);
             if (containsPoints)
             {
                 // Over the icon or the label, the resize cursor is not shown.

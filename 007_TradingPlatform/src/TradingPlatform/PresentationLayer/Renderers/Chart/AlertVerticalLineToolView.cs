@@ -48,7 +48,7 @@ public class AlertVerticalLineToolView : VerticalLineToolView
         // moved only after base.Draw.
         bool switchEnabledHover = this._switchEnabledRectangle.Contains(param.CursorPosition);
         // Hovering the icon turns off line highlighting, so only the icon reacts.
-        bool drawSelect = (this.toolSelection.CurrentState == SelectionState.Hovered || this.toolSelection.CurrentState == SelectionState.Selected && this.IsSelectCheck(param.CursorPosition.X,
+        bool drawSelect = (this.selection.CurrentState == SelectionState.Hovered || this.selection.CurrentState == SelectionState.Selected && this.IsSelectCheck(param.CursorPosition.X,
                                param.CursorPosition.Y, ww.ClientRectangle)) && !switchEnabledHover;
 
         this._alertVerticalLineDataCacheTool.IsHovered = drawSelect;
@@ -187,7 +187,7 @@ public class AlertVerticalLineToolView : VerticalLineToolView
     {
         if (!this.Locked && e.Window != null)
         {
-            bool containsPoints = this.ContainsPoint(e.X, e.Y, e.Window.ClientRectangle);
+            bool containsPoints = this.IsSelectCheck(e.X, e.Y, e.Window.ClientRectangle);
             if (containsPoints)
             {
                 // Over the icon or the label, the resize cursor is not shown.

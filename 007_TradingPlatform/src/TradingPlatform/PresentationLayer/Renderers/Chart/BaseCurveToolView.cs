@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// Base for curve tools; it caches the screen positions of the additional points stored after
     /// the first PointLevel anchors.
     /// </summary>
-    public class BaseCurveToolView : ToolView
+    public partial class BaseCurveToolView : ToolView
     {
         protected List<PointF> lastCurvePoints;
 
@@ -27,6 +27,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 return;
             }
+            this.currentScreenRect = ww.ClientRectangle;
             if (dataCacheTool.ForceUpdateAdditionalPoints)
             {
                 dataCacheTool.ForceUpdateAdditionalPoints = false;

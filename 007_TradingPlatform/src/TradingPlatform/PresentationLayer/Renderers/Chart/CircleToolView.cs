@@ -45,7 +45,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;
             // The screen-space ellipse is drawn only while the tool is being placed and is not
             // unselected; otherwise the stored curve points draw the outline.
-            if ((calculationState == CalculationState.FirstReady || calculationState == CalculationState.SecondReady) && selectionState != SelectionState.NotSelected)
+            if ((calculationState == CalculationState.FirstReady || calculationState == CalculationState.SecondReady) && selectionState != SelectionState.None)
             {
                 GetBaseCircleVariables(out int centerX, out int centerY, out int vertexX, out int vertexY, out int radius);
                 FillableDataCacheTool fDCt = dataCacheTool as FillableDataCacheTool;

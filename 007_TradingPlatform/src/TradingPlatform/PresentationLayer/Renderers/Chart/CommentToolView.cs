@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// Point 0 is the anchor and point 1 is the centre of the text callout; a pointer line joins
     /// them.
     /// </summary>
-    public class CommentToolView : TextToolView
+    public partial class CommentToolView : TextToolView
     {
         CommentDataCacheTool toolTyped;
         public override string Title => Strings.Comment;
@@ -46,7 +46,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // The text area is centred on point 1.
             float xTextArea = screenPoints[1][0] - TextSize.Width / 2f;
             float yTextArea = screenPoints[1][1] - TextSize.Height / 2f;
-            UpdateTextArea(xTextArea, yTextArea);
+            SetTextAreas(xTextArea, yTextArea);
 
             // The pointer is skipped when the anchor lies inside the text box.
             if (!TextArea.Contains(screenPoints[0][0], screenPoints[0][1]))
@@ -73,7 +73,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (selectionState == SelectionState.Selected || calculationState == CalculationState.FirstReady)
                 DrawAllPoints(gr, ww);
 
-            DrawTextAreaWithText(gr, TextArea, SelectedArea);
+            DrawTextArea(gr, TextArea, SelectedArea);
         }
         protected override void MoveScreenPoints(ChartWindow ww, int pointNo, double newX, double newY, ChartCashItemSeries cashItemSeries = null, bool callFireUpdate = true, bool callUpdateAdditionalPoints = true)
         {

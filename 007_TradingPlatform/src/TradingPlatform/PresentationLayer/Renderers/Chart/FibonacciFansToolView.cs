@@ -130,7 +130,7 @@ public class FibonacciFansToolView : ToolView
             // the width of the percent text even when the text is empty.
             if (fibonacciFansDataCacheTool.dataFormat==FibonacciFansDataCacheTool.DataFormat.None)
             {
-                nText = String.Empty;
+                nText = string.Empty;
             }
 
             // A level below the first anchor on screen slopes downward, so its caption goes at the

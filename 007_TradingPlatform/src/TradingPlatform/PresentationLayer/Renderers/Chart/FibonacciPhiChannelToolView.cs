@@ -183,7 +183,7 @@ public class FibonacciPhiChannelToolView : ToolView
                 }
                 else
                 {
-                    displayText = String.Empty;
+                    displayText = string.Empty;
                 }
 
                 SolidBrush solidBrush = new SolidBrush((Color)style.CaptionFontColor);

@@ -17,7 +17,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         #region Properties
 
         /// <inheritdoc />
-        public override DrawingType Type => DrawingType.VolumeProfilePOC;
+        public override DrawingType Type => DrawingType.POC;
 
         /// <summary>
         /// Volume analysis field like quote asset volume
@@ -266,7 +266,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 Symbol = Symbol,
                 From = timeFrom,
                 To = timeTo,
-                DeltaCalculationType = SymbolExtensions.GetDeltaCalculationTypeForVolumeAnalysis(Symbol),
+                DeltaCalculationType = Symbol.GetDeltaCalculationTypeForVolumeAnalysis(),
                 CalculatePriceLevels = true,
                 SessionsContainer = sessionsContainer
             });
@@ -386,7 +386,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     fontSetting.VisibilityMode = VisibilityMode.Hidden;
                 }
 
-                var availableFields = VolumeProfileUtils.GetAvailableVolumeAnalysisFields(knownVolumeAnalysisFields, Symbol == null ? SymbolVolumeType.Unspecified : Symbol.VolumeType);
+                var availableFields = VolumeProfileUtils.GetLocalizedItems(knownVolumeAnalysisFields, Symbol == null ? SymbolVolumeType.Unspecified : Symbol.VolumeType);
                 settings.Add(new SettingItemSelectorLocalized(nameof(Field), new SelectItem("", (int)Field), availableFields)
                 {
                     Text = loc._("Calculate POC using"),

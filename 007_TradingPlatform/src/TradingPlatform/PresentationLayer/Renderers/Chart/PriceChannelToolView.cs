@@ -95,7 +95,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			        {
 			            ToolView.DrawLineWithRay(gr, ww,
 			                middleStart.X, middleStart.Y, middleEnd.X, middleEnd.Y,
-			                priceChannelTool.RayType, priceChannelTool.middleLinePen, priceChannelTool.MiddleLineRayPen, dash, priceChannelTool.MiddleLineRayPen);
+			                priceChannelTool.RayType, priceChannelTool.middleLinePen, priceChannelTool.middleLineRayPen, dash, priceChannelTool.middleLineRayPen);
 			        }
 
 			        if (priceChannelTool.fill)

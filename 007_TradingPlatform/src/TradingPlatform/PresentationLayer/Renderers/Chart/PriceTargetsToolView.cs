@@ -112,7 +112,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
             // A hidden tool still draws its middle line and handles but skips the zones and
             // labels.
-            if (ToolState.IsHidden) return;
+            if (dataCacheTool.IsHidden) return;
 
             DrawingHelper.FillPolygon(gr, priceTargetsDataCacheTool.UpAreaBrush, ConvertToPoints(priceTargetsView.UpArea.TargetRectangle), priceTargetsView.UpArea.TargetRectangle);
             DrawingHelper.FillPolygon(gr, priceTargetsDataCacheTool.DownAreaBrush, ConvertToPoints(priceTargetsView.DownArea.TargetRectangle), priceTargetsView.DownArea.TargetRectangle);

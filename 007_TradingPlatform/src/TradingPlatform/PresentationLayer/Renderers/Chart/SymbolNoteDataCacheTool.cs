@@ -28,7 +28,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// The base note has no symbol, so it returns an empty code. Subclasses can override this.
         /// </summary>
-        public virtual string SymbolCode => String.Empty;
+        public virtual string SymbolCode => string.Empty;
 
         private bool en;
         private TextAreaLocation textLocation;

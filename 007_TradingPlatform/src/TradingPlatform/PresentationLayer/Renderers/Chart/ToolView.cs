@@ -436,7 +436,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.POC:
           toolView = (ToolView) new POCLineToolView(dataCacheTool);
           break;
-        case DrawingType.POCw:
+        case DrawingType.WeekPOC:
           toolView = (ToolView) new WeekPOCLineToolView(dataCacheTool);
           break;
         case DrawingType.VIPAnalysis:

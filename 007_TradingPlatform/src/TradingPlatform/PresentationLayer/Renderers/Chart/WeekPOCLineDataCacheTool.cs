@@ -116,7 +116,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // The range is one week anchored to the next calendar interval; ReloadData derives
             // every day window from its From value.
-            this.Range.SetRange(TradingPlatform.BusinessLayer.Period.WEEK1, TradingPlatform.BusinessLayer.Utils.DateTimeRangeType.NextCalendarInterval);
+            this.Range.SetRange(TradingPlatform.BusinessLayer.Period.WEEK1, TradingPlatform.BusinessLayer.DateTimeRangeType.NextCalendarInterval);
             this.Width = 2;
 
             // The order items are added to AllItems sets the order of their setting groups and
