@@ -25,4 +25,5 @@ public enum LoggingLevel
     Strategy,
     Helpers,
     UI, // the chart trading tools' messages to the user (h/chartE)
+    Ok, // a step that succeeded (the strategies manager's log shows it in the success colour, h/stratmgr)
 }

@@ -67,6 +67,7 @@ public sealed partial class StrategiesManager
                 Core.Instance.Loggers.Log(ex);
             }
         }
+        this.RestoreRunStates(pending);
     }
 
     /// <summary>Saves the created strategies (class and settings) for the next run.</summary>
@@ -76,6 +77,7 @@ public sealed partial class StrategiesManager
             .Where(s => s != null)
             .Select(s => (IXElementSerialization)new SettingItemGroup(s.GetType().FullName, s.Settings))
             .ToList();
+        this.AddRunStates(groups);
         Serializer.SerializeXML(this.StrategiesFilePath, groups);
     }
 }

@@ -41,8 +41,10 @@ public sealed partial class StrategiesManager
             infos.Add(new StrategyInfo(type, ReadName(type)));
         }
 
+        var previous = this.All;
         lock (this.locker)
             this.all = infos.ToArray();
+        this.RaiseScriptUpdates(previous);
     }
 
     public Strategy CreateStrategy(ScriptInfo info)

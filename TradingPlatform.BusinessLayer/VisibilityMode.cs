@@ -62,4 +62,6 @@ public enum VisibilityMode
     // the TPO chart's names (h/chartb): its saved vertical-scale bounds, its read-only row-size setting
     Manual = 300,
     ReadOnly = 301,
+    // the strategies manager panel's saved layout ratios and templates (h/stratmgr): kept in settings, not shown
+    None = HiddenInGUI,
 }

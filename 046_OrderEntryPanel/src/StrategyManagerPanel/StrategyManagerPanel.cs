@@ -7,10 +7,11 @@ namespace StrategyManagerPanel
     using System.Linq;
     using System.Threading.Tasks;
     using OpenTelemetry.Metrics;
-    using StrategyManagerPanel.Service;
-    using StrategyManagerPanel.TableItems;
-    using StrategyManagerPanel.Templates;
+    using global::StrategyManagerPanel.Service;
+    using global::StrategyManagerPanel.TableItems;
+    using global::StrategyManagerPanel.Templates;
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Plugins.Services.Linking;
@@ -273,7 +274,7 @@ namespace StrategyManagerPanel
                 this.strategyService.OnStrategySettingsChanged -= this.StrategyService_OnStrategySettingsChanged;
                 // Handlers are removed before the service is disposed, so no event can reach this
                 // panel once it is torn down.
-                this.strategyService.Dispose();
+                ((IDisposable)this.strategyService).Dispose();
             }
 
             if (this.table is not null)

@@ -29,7 +29,7 @@ namespace StrategyManagerPanel.TableItems
       new TableColumnDefinition(loc.key("Value"), TableComparingType.String, defaultWidth: 70, showFilter: true, showHeader: false),
     };
 
-    public override (object? value, string? formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+    public override (object? value, string? formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
     {
 #nullable disable
       object value = null;

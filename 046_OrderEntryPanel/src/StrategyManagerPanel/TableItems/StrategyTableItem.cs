@@ -137,7 +137,7 @@ namespace StrategyManagerPanel.TableItems
         /// Settings and Remove have no value, so those cells stay null. The Update cell holds text
         /// only while a newer script version exists, so the button shows only then.
         /// </summary>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             object value = null;
             string formattedValue = null;

@@ -129,7 +129,7 @@ namespace StrategyManagerPanel.Templates
       _ = Task.Factory.StartNew(() =>
       {
         if (Application.Instance.Settings.CreateTemplate(TemplateType.Strategy, scriptKey.ScriptName, templateName, settings))
-          _ = Application.Instance.Notifications.ShowNotification(NOTIFICATION_HEADER, "SAVED", "ok");
+          Application.Instance.Notifications.ShowNotification(NOTIFICATION_HEADER, "SAVED", "ok");
       });
 
       return true;
@@ -180,7 +180,7 @@ namespace StrategyManagerPanel.Templates
         _ = Application.Instance.Settings.RemoveTemplate(TemplateType.Strategy, scriptKey.ScriptName, oldName);
 
         if (Application.Instance.Settings.CreateTemplate(TemplateType.Strategy, scriptKey.ScriptName, newName, newTemplate.GetSettings()))
-          _ = Application.Instance.Notifications.ShowNotification(NOTIFICATION_HEADER, "UPDATED", "ok");
+          Application.Instance.Notifications.ShowNotification(NOTIFICATION_HEADER, "UPDATED", "ok");
       });
 
       return true;
@@ -201,7 +201,7 @@ namespace StrategyManagerPanel.Templates
       _ = Task.Factory.StartNew(() =>
       {
         if (Application.Instance.Settings.RemoveTemplate(TemplateType.Strategy, scriptKey.ScriptName, name))
-          _ = Application.Instance.Notifications.ShowNotification(NOTIFICATION_HEADER, "REMOVED", "ok");
+          Application.Instance.Notifications.ShowNotification(NOTIFICATION_HEADER, "REMOVED", "ok");
       });
 
       return true;
@@ -341,7 +341,7 @@ namespace StrategyManagerPanel.Templates
 
                 // Add throws on a duplicate name. That exception is caught below and logged, and
                 // the whole ScriptKey entry is dropped.
-                namesSet.Add(nameItem, new StrategyTemplateItem(nameItem, templateSettings));
+                namesSet.Add((string)nameItem.Value, new StrategyTemplateItem((string)nameItem.Value, templateSettings));
               }
 
               if(namesSet.Count > 0)

@@ -49,5 +49,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         LightButton = Button,
         Checkbox = CheckBox, // the copy-trading panel's name (lct)
         NumericTextBox = NumericSpinner, // the option desk's position cells
+        TextButton = Button, // a button with a text or a glyph (the strategies manager's row buttons, h/stratmgr)
     }
 }

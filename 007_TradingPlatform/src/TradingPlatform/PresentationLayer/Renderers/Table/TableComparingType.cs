@@ -59,5 +59,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Double2Decimals = Double,
         StringWithCultureIgnore = String,
         DateTimeWithMinute = DateTime,
+        SortableDateTime = DateTime, // the strategies manager's log time (h/stratmgr)
     }
 }
