@@ -24,7 +24,7 @@ namespace StrategyManagerPanel
     /// <summary>
     /// A plugin for managing strategies.
     /// </summary>
-    public sealed class StrategyManagerPanel : TablePlugin, ILinkable, IStrategyManagerTablesVisibility
+    public sealed partial class StrategyManagerPanel : TablePlugin, ILinkable, IStrategyManagerTablesVisibility
     {
         private const double VKOEF_SPLITTER1_DEFAULT = 2;
         private const double VKOEF_SPLITTER2_DEFAULT = 2.5;
