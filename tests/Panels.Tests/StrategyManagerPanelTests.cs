@@ -198,4 +198,29 @@ public class StrategyManagerPanelTests : IDisposable
         Assert.Equal("Run", this.Row(strategy).item.GetCellValue(StrategyTableItem.ACTION_COLUMN_ID).value);
         Assert.True(SpinWait.SpinUntil(() => Column(this.Field("logTable"), LogTableItem.MESSAGE_COLUMN_INDEX).Contains("no symbol chosen"), 5000));
     }
+
+    [Fact]
+    public void The_view_popup_shows_and_hides_the_logs_and_metrics_tables()
+    {
+        var popup = PanelTests.Open<StrategyManagerPanel.AdditionalScreens.StrategyManagerModePopupScreen>("StrategyManagerModePopupScreen", new PluginParameters("PARAMETER", this.panel));
+        var browser = (Headless)(object)popup.Window.Browser;
+        Assert.Contains(browser.Updates, u => u.Id.StartsWith("logs") && u.Action == HtmlAction.SetChecked && u.Value == "True");
+
+        Headless.Raise(popup.Window.Browser, browser.Handlers.Keys.Single(k => k.Id.StartsWith("logs") && k.Event == "change").Id, "change", false);
+
+        Assert.False(this.panel.IsLogsTableVisible);
+        Assert.True(this.panel.IsMetricsTableVisible);
+    }
+
+    [Fact]
+    public void A_panel_opened_later_lists_the_strategies_created_before()
+    {
+        var strategy = Core.Instance.Strategies.CreateStrategy(Info<ManagedTestStrategy>());
+
+        var other = TablePanelHost.Open<StrategyManagerPanel.StrategyManagerPanel>("StrategyManagerPanel");
+
+        var row = Assert.Single(other.Table.RowsArray, r => (r.item as StrategyTableItem)?.StrategyWrapper.Strategy == strategy);
+        Assert.Equal(StrategyState.NotStarted, row.item.GetCellValue(StrategyTableItem.STATUS_COLUMN_ID).value);
+        other.Dispose();
+    }
 }
