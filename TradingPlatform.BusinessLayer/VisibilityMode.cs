@@ -65,4 +65,6 @@ public enum VisibilityMode
     // the notification center's names (h/notif): a setting shown but not edited; a group whose items are kept, not shown
     Disable = DisplayOnly,
     HideChildren = HiddenInGUI,
+    // the strategies manager panel's saved layout ratios and templates (h/stratmgr): kept in settings, not shown
+    None = HiddenInGUI,
 }

@@ -7,10 +7,11 @@ namespace StrategyManagerPanel
     using System.Linq;
     using System.Threading.Tasks;
     using OpenTelemetry.Metrics;
-    using StrategyManagerPanel.Service;
-    using StrategyManagerPanel.TableItems;
-    using StrategyManagerPanel.Templates;
+    using global::StrategyManagerPanel.Service;
+    using global::StrategyManagerPanel.TableItems;
+    using global::StrategyManagerPanel.Templates;
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Plugins.Services.Linking;
@@ -23,7 +24,7 @@ namespace StrategyManagerPanel
     /// <summary>
     /// A plugin for managing strategies.
     /// </summary>
-    public sealed class StrategyManagerPanel : TablePlugin, ILinkable, IStrategyManagerTablesVisibility
+    public sealed partial class StrategyManagerPanel : TablePlugin, ILinkable, IStrategyManagerTablesVisibility
     {
         private const double VKOEF_SPLITTER1_DEFAULT = 2;
         private const double VKOEF_SPLITTER2_DEFAULT = 2.5;
@@ -273,7 +274,7 @@ namespace StrategyManagerPanel
                 this.strategyService.OnStrategySettingsChanged -= this.StrategyService_OnStrategySettingsChanged;
                 // Handlers are removed before the service is disposed, so no event can reach this
                 // panel once it is torn down.
-                this.strategyService.Dispose();
+                ((IDisposable)this.strategyService).Dispose();
             }
 
             if (this.table is not null)

@@ -50,5 +50,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Checkbox = CheckBox, // the copy-trading panel's name (lct)
         NumericTextBox = NumericSpinner, // the option desk's position cells
         BUTTON = Button, // the trading signals panel's name (046, h/notif)
+        TextButton = Button, // a button with a text or a glyph (the strategies manager's row buttons, h/stratmgr)
     }
 }
