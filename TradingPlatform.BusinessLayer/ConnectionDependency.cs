@@ -32,6 +32,7 @@ public enum ConnectionDependencyBehavior
     OnlyOnePluginInstance = NonNull,
     ActiveConnectionsOnlyForStart = NonNull,
     Disable = None, // the copy-trading panel's name (lct)
+    DependOn = NonNull, // 046's sessions manager: the listed connections (h/sessions)
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

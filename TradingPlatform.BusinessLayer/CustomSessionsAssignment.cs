@@ -1,17 +1,20 @@
+using TradingPlatform.BusinessLayer.Abstractions.Misc;
+
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>
 /// Assigns a sessions template to a symbol, an exchange or a connection (the narrowest one set wins, see
-/// <see cref="CustomSessionsAssignments.Find"/>). Two assignments are equal when they have the same id.
+/// <see cref="CustomSessionsAssignments.Find"/>). Two assignments are equal when they assign the same template to the
+/// same connection, exchange and symbol (the sessions manager refuses such a clone); lists compare by UniqueId.
 /// </summary>
-public class CustomSessionsAssignment
+public class CustomSessionsAssignment : Assignment
 {
-    public string UniqueId { get; set; } = Guid.NewGuid().ToString("N");
+    public override string UniqueId { get; set; } = Guid.NewGuid().ToString("N");
     public string ContainerId { get; set; }
-    public string ConnectionId { get; set; }
-    public string ExchangeId { get; set; }
-    public string SymbolId { get; set; }
-    public bool IsActive { get; set; } = true;
+    public override string ConnectionId { get; set; }
+    public override string ExchangeId { get; set; }
+    public override string SymbolId { get; set; }
+    public override bool IsActive { get; set; } = true;
 
     public CustomSessionsAssignment(string containerId) => this.ContainerId = containerId;
 
@@ -27,9 +30,13 @@ public class CustomSessionsAssignment
     }
 
     /// <summary>The assigned template, looked up in the program's templates.</summary>
-    public ISessionsContainer Container => this.ContainerId == null ? null : Core.Instance.CustomSessions[this.ContainerId];
+    public override ISessionsContainer Container => this.ContainerId == null ? null : Core.Instance.CustomSessions[this.ContainerId];
 
-    public override bool Equals(object obj) => obj is CustomSessionsAssignment other && other.UniqueId == this.UniqueId;
+    public override bool Equals(object obj) => obj is CustomSessionsAssignment other && other.ContainerId == this.ContainerId
+        && other.ConnectionId == this.ConnectionId && other.ExchangeId == this.ExchangeId && other.SymbolId == this.SymbolId;
 
-    public override int GetHashCode() => this.UniqueId?.GetHashCode() ?? 0;
+    public override int GetHashCode() => HashCode.Combine(this.ContainerId, this.ConnectionId, this.ExchangeId, this.SymbolId);
+
+    public override Assignment Create(string containerId, string connectionId, string exchangeId, string symbolId, string accountId)
+        => new CustomSessionsAssignment(containerId) { ConnectionId = connectionId, ExchangeId = exchangeId, SymbolId = symbolId, AccountId = accountId };
 }

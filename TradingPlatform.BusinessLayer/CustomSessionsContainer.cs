@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer.Utils;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A sessions template made of custom sessions in one time zone.</summary>
-public class CustomSessionsContainer : ISessionsContainer
+public partial class CustomSessionsContainer : ISessionsContainer
 {
     public string Id { get; }
     public string Name { get; }
@@ -25,14 +25,14 @@ public class CustomSessionsContainer : ISessionsContainer
         foreach (var session in this.Sessions.Where(s => s.IsActive))
         {
             var interval = session.GetIntervalContaining(utc);
-            if (!interval.IsEmpty)
+            if (!interval.IsEmpty && !this.IsHoliday(interval.From))
                 return interval;
         }
         return Interval<DateTime>.Empty;
     }
 
     public ISession GetSessionForDate(DateTime utc) =>
-        this.Sessions.FirstOrDefault(s => s.IsActive && !s.GetIntervalContaining(utc).IsEmpty);
+        this.Sessions.FirstOrDefault(s => s.IsActive && s.GetIntervalContaining(utc) is var interval && !interval.IsEmpty && !this.IsHoliday(interval.From));
 
     public override string ToString() => this.Name;
 }

@@ -10,4 +10,6 @@ public enum DatePickerFormat
     DateAndTimeSeconds,
     /// <summary>The date alone (the name some panels use for Date).</summary>
     DateOnly = Date,
+    /// <summary>A time of day (046's sessions manager: session open and close).</summary>
+    Time = ShortTime,
 }

@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer.Utils;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A set of trading sessions (a sessions template) in a time zone.</summary>
-public interface ISessionsContainer
+public partial interface ISessionsContainer
 {
     string Id { get; }
     string Name { get; }

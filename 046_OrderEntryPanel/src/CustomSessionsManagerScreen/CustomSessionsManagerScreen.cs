@@ -7,7 +7,7 @@ namespace CustomSessionsManagerScreen
 
 	using TradingPlatform.PresentationLayer.Plugins;
 	using TradingPlatform.PresentationLayer.Plugins.Services;
-	using CustomSessionsManagerScreen.Misc;
+	using global::CustomSessionsManagerScreen.Misc;
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.BusinessLayer.Utils.EqualityComparers;
 	using TradingPlatform.PresentationLayer.Renderers.Table;
@@ -70,7 +70,7 @@ namespace CustomSessionsManagerScreen
 			// view model.
 			this.RegisterService<OpenPluginService>(s =>
 			{
-				s.PluginNameProvider = _ => nameof(AssignmentScreen.AssignmentScreen);
+				s.PluginNameProvider = _ => nameof(CustomSessionsAssignmentScreen.AssignmentScreen);
 				s.PluginParametersProvider = args => this.viewModel.GetEditParameters(args);
 			});
 		}

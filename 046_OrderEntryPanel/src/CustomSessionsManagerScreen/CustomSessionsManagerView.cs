@@ -127,7 +127,7 @@ namespace CustomSessionsManagerScreen
                 // ItemsEqualityComparer judges the items equal, and then nothing below runs, the
                 // old subscription stays and the table is not rebuilt.
                 if (!SetValue(ref assignments, new ObservableCollection<CustomSessionsAssignment>(value),
-                        ItemsEqualityComparer, nameof(Assignments))
+                        CustomSessionsManagerScreen.ItemsEqualityComparer, nameof(Assignments))
                    )
                 {
                     return;

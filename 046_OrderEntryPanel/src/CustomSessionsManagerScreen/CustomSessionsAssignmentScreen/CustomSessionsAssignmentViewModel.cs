@@ -4,6 +4,7 @@ using System.Linq;
 using System.Windows.Input;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Abstractions.Misc;
+using IContainer = TradingPlatform.BusinessLayer.Abstractions.Misc.IContainer;
 using TradingPlatform.BusinessLayer.DataBinding;
 using TradingPlatform.BusinessLayer.DataBinding.Commands;
 

@@ -78,8 +78,8 @@ namespace CustomSessionsManagerScreen.CustomSessionsContainerScreen
             IsActive = customSession.IsActive;
             Name = customSession.Name;
             Type = customSession.Type;
-            OpenTime = customSession.OpenTime;
-            CloseTime = customSession.CloseTime;
+            OpenTime = customSession.OpenOffset;
+            CloseTime = customSession.CloseOffset;
             // The array reference is shared with the source session, not copied.
             Days = customSession.Days;
         }

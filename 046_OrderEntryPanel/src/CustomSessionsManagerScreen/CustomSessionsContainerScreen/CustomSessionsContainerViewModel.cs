@@ -10,7 +10,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.DataBinding;
 using TradingPlatform.BusinessLayer.DataBinding.Commands;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
-using BindableAttribute = TradingPlatform.BusinessLayer.DataBinding.BindableAttribute;
+// BindableAttribute: the project's global alias (Missing/BindableAlias.cs)
 using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 
 namespace CustomSessionsManagerScreen.CustomSessionsContainerScreen;

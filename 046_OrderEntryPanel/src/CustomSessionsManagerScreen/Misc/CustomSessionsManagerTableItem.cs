@@ -56,7 +56,7 @@ namespace CustomSessionsManagerScreen.Misc
         }
 
         /// <inheritdoc/>
-        public override (object CellValue, string CellStringValue) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
         {
             string cellStringValue = null;
             // Every lookup is null-conditional, so an item built with the parameterless
