@@ -19,4 +19,8 @@ public enum ConnectionType
     Emulator = 103,
     Zen = 104,
     BluZen = 105,
+    // connection kinds 046's historical symbol settings keep out of its symbol lookup (h/sessions)
+    Virtual = 106,
+    Backtesting = 107,
+    GenericBacktesting = 108,
 }

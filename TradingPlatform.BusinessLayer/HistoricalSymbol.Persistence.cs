@@ -27,6 +27,8 @@ public partial class HistoricalSymbol : IXElementSerialization
     {
         if (element == null)
             return;
+        // 046's symbol settings screen passes its wrapper's element, which holds the symbol as a MessageSymbol element
+        element = element.Element(nameof(MessageSymbol)) ?? element;
         this.Id = element.Element(nameof(this.Id))?.Value;
         this.Name = element.Element(nameof(this.Name))?.Value;
         this.Description = element.Element(nameof(this.Description))?.Value;

@@ -25,4 +25,5 @@ public enum SettingItemValueChangingBehavior
     Full,
     Partially = 400, // the custom profile's settings: applied in part while editing (h/chartD)
     ApplyOnlyByAction = WithConfirmation, // the chart model's name: applied when the user confirms (h/chartE)
+    Disallow = Forbidden, // 046's historical symbol settings: its owner applies the values (h/sessions)
 }

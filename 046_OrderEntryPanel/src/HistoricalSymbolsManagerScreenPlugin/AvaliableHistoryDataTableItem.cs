@@ -8,7 +8,7 @@ using TradingPlatform.PresentationLayer.Renderers.Table;
 
 namespace HistoricalSymbolsManagerScreenPlugin
 {
-    internal sealed class AvaliableHistoryDataTableItem : TableItem
+    internal sealed partial class AvaliableHistoryDataTableItem : TableItem
     {
         /// <summary>
         /// The columns are shared by all rows because the definition list is static.
@@ -31,7 +31,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
         /// This stays null until the background count finishes, and it also stays null if that
         /// lookup throws.
         /// </summary>
-        private int? barsCount = null;
+        private long? barsCount = null;
 
         public override List<TableColumnDefinition> ColumnsDefinition
         {

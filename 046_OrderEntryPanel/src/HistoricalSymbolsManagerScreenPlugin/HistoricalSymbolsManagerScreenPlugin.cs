@@ -10,6 +10,7 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using TradingPlatform.PresentationLayer.Renderers.Table;
+using HistoricalSymbolsManagerScreenPlugin.ViewControllers;
 
 namespace HistoricalSymbolsManagerScreenPlugin
 {

@@ -6,10 +6,11 @@ public class HistoryDescription
     public string SymbolId { get; }
     public HistoryAggregation Aggregation { get; }
 
-    public HistoryDescription(string symbolId, HistoryAggregation aggregation)
+    // the parameter names 046's historical symbols screen passes by name (id:, agregation:)
+    public HistoryDescription(string id, HistoryAggregation agregation)
     {
-        this.SymbolId = symbolId;
-        this.Aggregation = aggregation;
+        this.SymbolId = id;
+        this.Aggregation = agregation;
     }
 
     public override string ToString() => $"{this.SymbolId} {this.Aggregation?.Name}";

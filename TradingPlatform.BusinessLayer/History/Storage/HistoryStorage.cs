@@ -7,7 +7,7 @@ namespace TradingPlatform.BusinessLayer.History.Storage;
 /// History items kept in a local storage file by symbol, aggregation and time range: what was saved for a range loads
 /// back, and the ranges never saved are reported as missing.
 /// </summary>
-public sealed class HistoryStorage : IDisposable
+public sealed partial class HistoryStorage : IDisposable
 {
     private readonly IHistoryLocalStorage localStorage;
     private readonly object sync = new();

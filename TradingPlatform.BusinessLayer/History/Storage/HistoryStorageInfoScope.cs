@@ -7,5 +7,7 @@ public enum HistoryStorageInfoScope
     None = 0,
     StoredIntervals = 1,
     ItemsCount = 2,
-    All = StoredIntervals | ItemsCount
+    All = StoredIntervals | ItemsCount,
+    /// <summary>Everything the storage holds (046's historical symbols screen).</summary>
+    CachedAndLoaded = All,
 }
