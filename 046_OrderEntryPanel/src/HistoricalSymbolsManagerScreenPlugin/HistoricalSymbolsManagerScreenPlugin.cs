@@ -571,13 +571,14 @@ namespace HistoricalSymbolsManagerScreenPlugin
                         };
                         this.AddTask(hSymbol, newImportHistoryTask);
 
-                        // The table is reloaded when the task enters Processing or Cancelled.
-                        // Other states leave the table unchanged.
+                        // The table is reloaded when the task enters Processing, Done or
+                        // Cancelled. Other states leave the table unchanged.
                         newImportHistoryTask.TaskStateChanged += state =>
                         {
                             switch (state)
                             {
                                 case HistoryTaskStateEnum.Processing:
+                                case HistoryTaskStateEnum.Done:
                                 case HistoryTaskStateEnum.Cancelled:
                                     this.PopulateTable();
                                     break;
@@ -639,6 +640,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                                             switch (state)
                                             {
                                                 case HistoryTaskStateEnum.Processing:
+                                                case HistoryTaskStateEnum.Done:
                                                 case HistoryTaskStateEnum.Cancelled:
                                                     this.PopulateTable();
                                                     break;
@@ -740,6 +742,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                             switch (state)
                             {
                                 case HistoryTaskStateEnum.Processing:
+                                case HistoryTaskStateEnum.Done:
                                 case HistoryTaskStateEnum.Cancelled:
                                     this.PopulateTable();
                                     break;
@@ -775,6 +778,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                 switch (state)
                 {
                     case HistoryTaskStateEnum.Processing:
+                    case HistoryTaskStateEnum.Done:
                     case HistoryTaskStateEnum.Cancelled:
                         this.PopulateTable();
                         break;
@@ -821,6 +825,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                                     switch (state)
                                     {
                                         case HistoryTaskStateEnum.Processing:
+                                        case HistoryTaskStateEnum.Done:
                                         case HistoryTaskStateEnum.Cancelled:
                                             this.PopulateTable();
                                             break;

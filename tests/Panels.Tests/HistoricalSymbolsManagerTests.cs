@@ -1,0 +1,87 @@
+using System.Xml.Linq;
+using HistoricalSymbolsManagerScreenPlugin;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.History.Storage;
+using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Renderers.Table;
+using static Panels.Tests.CustomSessionsManagerTests;
+
+namespace Panels.Tests;
+
+/// <summary>The historical symbols screen (h/sessions): the history a historical symbol stores, per aggregation, and its removal.</summary>
+public class HistoricalSymbolsManagerTests
+{
+    private static readonly DateTime From = new(2024, 3, 4, 10, 0, 0, DateTimeKind.Utc);
+
+    /// <summary>A historical symbol added while the screen is open (the screen selects it), stored in a file of its own folder.</summary>
+    private static (HistoricalSymbolsManagerScreenPlugin.HistoricalSymbolsManagerScreenPlugin, HistoricalSymbol) OpenWithNewSymbol()
+    {
+        var screen = PanelTests.Open<HistoricalSymbolsManagerScreenPlugin.HistoricalSymbolsManagerScreenPlugin>("HistoricalSymbolsManagerScreenPlugin");
+        string id = "HIS" + Guid.NewGuid().ToString("N")[..6];
+        var symbol = new HistoricalSymbol();
+        symbol.FromXElement(new XElement("HistoricalSymbol", new XElement("Id", id), new XElement("Name", id)), null);
+        symbol.SetLocalStoragePath(Path.Combine(Path.GetTempPath(), "h-sessions-" + id, "Symbol"));
+        Core.Instance.AddHistoricalSymbol(symbol);
+        return (screen, symbol);
+    }
+
+    /// <summary>"Import from symbol": the task setup's callback imports the source's bars into the selected historical symbol.</summary>
+    private static void Import(HistoricalSymbolsManagerScreenPlugin.HistoricalSymbolsManagerScreenPlugin screen, Symbol source, int minutes)
+    {
+        var open = Opened(() => Get<NativeMenuItem>(screen, "importFromSymbol").ExecuteAction());
+        Assert.Equal("TaskSetupPlugin", open.Name);
+        open.Parameters.GetValue<Action<HistoryRequestParameters>>("CALLBACK")(new HistoryRequestParameters
+        {
+            Symbol = source,
+            Aggregation = new HistoryAggregationTime(Period.MIN1, HistoryType.Last),
+            FromTime = From,
+            ToTime = From.AddMinutes(minutes),
+        });
+    }
+
+    [Fact]
+    public void Imported_history_is_listed_per_aggregation_and_removing_the_row_removes_it()
+    {
+        var (screen, symbol) = OpenWithNewSymbol();
+        var table = Get<Table>(screen, "table");
+        Import(screen, OpsMarket.Vendor.AddSymbol("SRC" + symbol.Id, 100, 101), 3);
+
+        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 1, 10000));
+        var row = (AvaliableHistoryDataTableItem)table.RowsArray[0].item;
+        Assert.Equal(From, row.DateHistoryInterval.From);
+        Assert.Equal(From.AddMinutes(3), row.DateHistoryInterval.To);
+        Assert.True(SpinWait.SpinUntil(() => row.GetCellValue(3).value is long, 5000));
+        Assert.Equal(symbol.GetInfo(new HistoryDescription(symbol.Id, row.Aggregation)).ItemsCount, row.GetCellValue(3).value);
+
+        table.SelectRow(row.ItemId);
+        Get<NativeMenuItem>(screen, "removeSelectedHistoryMenuItem").ExecuteAction();
+
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(new HistoryDescription(symbol.Id, row.Aggregation)).ItemsCount == 0, 10000));
+        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 0, 10000));
+        Core.Instance.RemoveHistoricalSymbol(symbol);
+    }
+
+    [Fact]
+    public void Removing_a_time_range_keeps_the_history_outside_it()
+    {
+        var (screen, symbol) = OpenWithNewSymbol();
+        Import(screen, OpsMarket.Vendor.AddSymbol("SRC" + symbol.Id, 100, 101), 10);
+        var description = new HistoryDescription(symbol.Id, new HistoryAggregationTime(Period.MIN1, HistoryType.Last));
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount > 0, 10000));
+        long before = symbol.GetInfo(description).ItemsCount;
+
+        var open = Opened(() => Get<NativeMenuItem>(screen, "removeSelectedTimeRangeMenuItem").ExecuteAction());
+        open.Parameters.GetValue<Action<HistoryRequestParameters>>("CALLBACK")(new HistoryRequestParameters
+        {
+            Aggregation = description.Aggregation,
+            FromTime = From.AddMinutes(2),
+            ToTime = From.AddMinutes(5),
+        });
+
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount < before, 10000));
+        var left = symbol.GetInfo(description).StoredIntervals;
+        Assert.Equal(new[] { From, From.AddMinutes(5) }, left.Select(i => i.From));
+        Core.Instance.RemoveHistoricalSymbol(symbol);
+    }
+}
