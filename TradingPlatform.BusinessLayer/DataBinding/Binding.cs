@@ -97,6 +97,7 @@ public partial class Binding : IDisposable
         if (this.predicate != null && !this.predicate(this.source as IBindableEntity))
             return;
 
+        this.ObserveValue();
         this.Transfer(this.source, this.sourceProperty, this.target, this.targetProperty);
     }
 

@@ -54,7 +54,7 @@ public class CustomSessionsManagerTests
     }
 
     private static CustomSessionsManagerScreen.CustomSessionsManagerScreen Manager()
-        => PanelTests.Open<CustomSessionsManagerScreen.CustomSessionsManagerScreen>("CustomSessionsManagerScreen");
+        => TablePanelHost.Open<CustomSessionsManagerScreen.CustomSessionsManagerScreen>("CustomSessionsManagerScreen");
 
     /// <summary>The manager's "New template" item (first of its templates submenu) and the template screen it opens.</summary>
     private static CustomSessionsContainerScreen NewTemplate(CustomSessionsManagerScreen.CustomSessionsManagerScreen manager)
@@ -68,7 +68,7 @@ public class CustomSessionsManagerTests
 
     private static CustomSessionsContainer Saved(CustomSessionsContainerScreen editor)
     {
-        Headless.Raise(editor.Window.Browser, "save");
+        Headless.Raise(editor.Window.Browser, "savetext");
         return Core.Instance.CustomSessions.OfType<CustomSessionsContainer>().Last();
     }
 
@@ -76,7 +76,7 @@ public class CustomSessionsManagerTests
     {
         var screen = PanelTests.Open<AssignmentScreen>(open.Name, open.Parameters);
         Get<CustomSessionsAssignmentViewModel>(screen, "viewModel").ConnectionId = connectionId;
-        Headless.Raise(screen.Window.Browser, "assign");
+        Headless.Raise(screen.Window.Browser, "assigntext");
     }
 
     private static void Clear()
@@ -94,7 +94,7 @@ public class CustomSessionsManagerTests
         var symbol = TestMarket.AddSymbol("SES", 1.1, 1.2);
         var manager = Manager();
         var editor = NewTemplate(manager);
-        Headless.Raise(editor.Window.Browser, "addSession");
+        Headless.Raise(editor.Window.Browser, "addSessiontext");
         var session = Assert.Single(Sessions(editor));
         session.OpenTime = TimeSpan.FromHours(9);
         session.CloseTime = TimeSpan.FromHours(17);
@@ -136,8 +136,8 @@ public class CustomSessionsManagerTests
     {
         Clear();
         var editor = NewTemplate(Manager());
-        Headless.Raise(editor.Window.Browser, "addSession");
-        Headless.Raise(editor.Window.Browser, "addSession");
+        Headless.Raise(editor.Window.Browser, "addSessiontext");
+        Headless.Raise(editor.Window.Browser, "addSessiontext");
         var sessions = Sessions(editor);
         sessions[0].CloseTime = TimeSpan.FromHours(12);
         sessions[1].OpenTime = TimeSpan.FromHours(10);
@@ -146,7 +146,7 @@ public class CustomSessionsManagerTests
 
         sessions.RemoveAt(1);
         sessions[0].CloseTime = TimeSpan.Zero;
-        Headless.Raise(editor.Window.Browser, "addHoliday");
+        Headless.Raise(editor.Window.Browser, "addHolidaytext");
         var template = Saved(editor);
 
         var holiday = Core.Instance.TimeUtils.DateTimeUtcNow.Date.AddDays(1);

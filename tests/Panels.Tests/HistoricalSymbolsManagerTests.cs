@@ -17,7 +17,7 @@ public class HistoricalSymbolsManagerTests
     /// <summary>A historical symbol added while the screen is open (the screen selects it), stored in a file of its own folder.</summary>
     private static (HistoricalSymbolsManagerScreenPlugin.HistoricalSymbolsManagerScreenPlugin, HistoricalSymbol) OpenWithNewSymbol()
     {
-        var screen = PanelTests.Open<HistoricalSymbolsManagerScreenPlugin.HistoricalSymbolsManagerScreenPlugin>("HistoricalSymbolsManagerScreenPlugin");
+        var screen = TablePanelHost.Open<HistoricalSymbolsManagerScreenPlugin.HistoricalSymbolsManagerScreenPlugin>("HistoricalSymbolsManagerScreenPlugin");
         string id = "HIS" + Guid.NewGuid().ToString("N")[..6];
         var symbol = new HistoricalSymbol();
         symbol.FromXElement(new XElement("HistoricalSymbol", new XElement("Id", id), new XElement("Name", id)), null);
