@@ -4,6 +4,7 @@ public sealed partial class CustomSessionsManager
 {
     private const string ContainerKey = "SessionsContainer";
     private const string SessionKey = "Session";
+    private const string HolidayKey = "Holiday";
 
     /// <summary>Adds a sessions template, or takes it in place of the one of the same id.</summary>
     public void Add(ISessionsContainer container)
@@ -43,6 +44,12 @@ public sealed partial class CustomSessionsManager
                         new SettingItemString(nameof(s.CloseOffset), s.CloseOffset.Ticks.ToString()),
                         new SettingItemString(nameof(s.Days), string.Join(",", s.Days.Select(d => (int)d))),
                     })).ToList()),
+                    new SettingItemGroup(nameof(c.Holidays), c.Holidays.Select(h => (SettingItem)new SettingItemGroup(HolidayKey, new List<SettingItem>
+                    {
+                        new SettingItemString(nameof(h.Name), h.Name),
+                        new SettingItemBoolean(nameof(h.IsActive), h.IsActive),
+                        new SettingItemString(nameof(h.Date), h.Date.Ticks.ToString()),
+                    })).ToList()),
                 })).ToList();
             }
         }
@@ -69,7 +76,16 @@ public sealed partial class CustomSessionsManager
                         Days = (s.GetValueOrDefault(string.Empty, nameof(CustomSession.Days)) ?? string.Empty)
                             .Split(',', StringSplitOptions.RemoveEmptyEntries).Select(d => (DayOfWeek)int.Parse(d)).ToArray(),
                     }).ToArray();
-                loaded.Add(new CustomSessionsContainer(items.GetValueOrDefault<string>(null, nameof(CustomSessionsContainer.Name)), timeZone, sessions,
+                var holidays = (items.GetItemByName(nameof(CustomSessionsContainer.Holidays))?.Value as IList<SettingItem> ?? new List<SettingItem>())
+                    .Select(h => h.Value as IList<SettingItem>)
+                    .Where(h => h != null)
+                    .Select(h => new CustomHoliday
+                    {
+                        Name = h.GetValueOrDefault<string>(null, nameof(CustomHoliday.Name)),
+                        IsActive = h.GetValueOrDefault(false, nameof(CustomHoliday.IsActive)),
+                        Date = new DateTime(long.TryParse(h.GetValueOrDefault<string>(null, nameof(CustomHoliday.Date)), out var date) ? date : 0),
+                    }).ToArray();
+                loaded.Add(new CustomSessionsContainer(items.GetValueOrDefault<string>(null, nameof(CustomSessionsContainer.Name)), timeZone, sessions, holidays,
                     items.GetValueOrDefault<string>(null, nameof(CustomSessionsContainer.Id))));
             }
             lock (this.containers)
