@@ -84,4 +84,22 @@ public class HistoricalSymbolsManagerTests
         Assert.Equal(new[] { From, From.AddMinutes(5) }, left.Select(i => i.From));
         Core.Instance.RemoveHistoricalSymbol(symbol);
     }
+
+    [Fact]
+    public void Record_real_time_stores_the_quotes_that_arrive_while_it_runs()
+    {
+        var (screen, symbol) = OpenWithNewSymbol();
+        var source = OpsMarket.Vendor.AddSymbol("REC" + symbol.Id, 100, 101);
+        var aggregation = new HistoryAggregationTick(HistoryType.BidAsk);
+        var open = Opened(() => Get<NativeMenuItem>(screen, "menuItemRecordQuotes").ExecuteAction());
+        var now = Core.Instance.TimeUtils.DateTimeUtcNow;
+        open.Parameters.GetValue<Action<HistoryRequestParameters>>("CALLBACK")(new HistoryRequestParameters { Symbol = source, Aggregation = aggregation, FromTime = now, ToTime = now.AddSeconds(1.5) });
+
+        Thread.Sleep(300);
+        OpsMarket.Vendor.Quote(source.Id, 100.5, 101.5);
+
+        var description = new HistoryDescription(symbol.Id, aggregation);
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount == 1, 5000));
+        Core.Instance.RemoveHistoricalSymbol(symbol);
+    }
 }
