@@ -26,4 +26,5 @@ public enum SettingItemValueChangingBehavior
     Partially = 400, // the custom profile's settings: applied in part while editing (h/chartD)
     ApplyOnlyByAction = WithConfirmation, // the chart model's name: applied when the user confirms (h/chartE)
     WindowChange = WithConfirmation, // the notification center's category filter: applied with the window's changes (h/notif)
+    Disallow = Forbidden, // 046's historical symbol settings: its owner applies the values (h/sessions)
 }

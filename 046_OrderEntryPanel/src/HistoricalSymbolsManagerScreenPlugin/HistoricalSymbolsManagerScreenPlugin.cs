@@ -10,6 +10,7 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using TradingPlatform.PresentationLayer.Renderers.Table;
+using HistoricalSymbolsManagerScreenPlugin.ViewControllers;
 
 namespace HistoricalSymbolsManagerScreenPlugin
 {
@@ -570,13 +571,14 @@ namespace HistoricalSymbolsManagerScreenPlugin
                         };
                         this.AddTask(hSymbol, newImportHistoryTask);
 
-                        // The table is reloaded when the task enters Processing or Cancelled.
-                        // Other states leave the table unchanged.
+                        // The table is reloaded when the task enters Processing, Done or
+                        // Cancelled. Other states leave the table unchanged.
                         newImportHistoryTask.TaskStateChanged += state =>
                         {
                             switch (state)
                             {
                                 case HistoryTaskStateEnum.Processing:
+                                case HistoryTaskStateEnum.Done:
                                 case HistoryTaskStateEnum.Cancelled:
                                     this.PopulateTable();
                                     break;
@@ -638,6 +640,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                                             switch (state)
                                             {
                                                 case HistoryTaskStateEnum.Processing:
+                                                case HistoryTaskStateEnum.Done:
                                                 case HistoryTaskStateEnum.Cancelled:
                                                     this.PopulateTable();
                                                     break;
@@ -739,6 +742,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                             switch (state)
                             {
                                 case HistoryTaskStateEnum.Processing:
+                                case HistoryTaskStateEnum.Done:
                                 case HistoryTaskStateEnum.Cancelled:
                                     this.PopulateTable();
                                     break;
@@ -774,6 +778,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                 switch (state)
                 {
                     case HistoryTaskStateEnum.Processing:
+                    case HistoryTaskStateEnum.Done:
                     case HistoryTaskStateEnum.Cancelled:
                         this.PopulateTable();
                         break;
@@ -820,6 +825,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                                     switch (state)
                                     {
                                         case HistoryTaskStateEnum.Processing:
+                                        case HistoryTaskStateEnum.Done:
                                         case HistoryTaskStateEnum.Cancelled:
                                             this.PopulateTable();
                                             break;
