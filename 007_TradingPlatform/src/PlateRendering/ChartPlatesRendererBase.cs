@@ -213,21 +213,21 @@ internal abstract class ChartPlatesRendererBase<T> : IThemeChanged, IDisposable 
 		visibilityButton = new PlateButton(string.Empty)
 		{
 			Height = PlateHeight,
-			Font = Fonts.IconsFont10
+			Font = Resources.Fonts.IconsFont10
 		};
 		buttonsPanel.Add(visibilityButton);
 		visibilityButton.Click += OnVisibilityButtonClick;
 		settingsButton = new PlateButton(qf.냬낒())
 		{
 			Height = PlateHeight,
-			Font = Fonts.IconsFont10
+			Font = Resources.Fonts.IconsFont10
 		};
 		buttonsPanel.Add(settingsButton);
 		settingsButton.Click += OnSettingsButtonClick;
 		removeButton = new PlateButton(qf.냬낭())
 		{
 			Height = PlateHeight,
-			Font = Fonts.IconsFont10
+			Font = Resources.Fonts.IconsFont10
 		};
 		buttonsPanel.Add(removeButton);
 		removeButton.Click += OnRemoveButtonClick;
@@ -245,12 +245,12 @@ internal abstract class ChartPlatesRendererBase<T> : IThemeChanged, IDisposable 
 		if (IsCollapseButtonHovered)
 		{
 			graphics.FillRectangle(accentPen.Brush, collapseButtonRect);
-			graphics.DrawString(IsCollapsed ? qf.냬냶() : qf.냬넌(), Fonts.IconsFont10, primaryTextBrush, collapseButtonRect, centerFormat);
+			graphics.DrawString(IsCollapsed ? qf.냬냶() : qf.냬넌(), Resources.Fonts.IconsFont10, primaryTextBrush, collapseButtonRect, centerFormat);
 		}
 		else
 		{
 			graphics.FillRectangle(middleBackPen.Brush, collapseButtonRect);
-			graphics.DrawString(CollapseButtonGlyph, Fonts.ChartIconsFont12, primaryTextBrush, collapseButtonRect, centerFormat);
+			graphics.DrawString(CollapseButtonGlyph, Resources.Fonts.ChartIconsFont12, primaryTextBrush, collapseButtonRect, centerFormat);
 		}
 		TopY = collapseButtonRect.Top;
 		BottomY = collapseButtonRect.Bottom;

@@ -39,7 +39,7 @@ public class VolumeProfileRenderer
             Trimming = StringTrimming.EllipsisCharacter,
             FormatFlags = StringFormatFlags.NoWrap
         };
-        this.defaultTotalFont = Resources.Fonts.UbuntuMedium10;
+        this.defaultTotalFont = global::TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.UbuntuMedium10;
         this.levelRectangle = default;
         this.previousLevelRectangle = default;
         this.labelRectangle = default;
