@@ -43,6 +43,7 @@ public partial class HistoryItemBar : HistoryItem
         PriceType.Median => this.Median,
         PriceType.Typical => this.Typical,
         PriceType.Weighted => this.Weighted,
+        PriceType.Delta => this.VolumeAnalysisData?.Total?.Delta ?? double.NaN,
         _ => double.NaN
     };
 }

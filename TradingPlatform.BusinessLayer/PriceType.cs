@@ -35,4 +35,5 @@ public enum PriceType
     MidPoint = 402, // the alert lines: the bid/ask midpoint (h/chartD)
     // the chart series' name (h/chartE): volume in US dollars
     VolumeUSD = 100,
+    Delta = 410, // the chart ruler's delta (h/chartC): buy minus sell volume of the bar's volume analysis
 }

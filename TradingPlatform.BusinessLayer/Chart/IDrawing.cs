@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Chart;
 
 /// <summary>A drawing (drawing tool) placed on a chart: its identity, kind, symbol, anchor points, availability and settings.</summary>
-public interface IDrawing : ICustomizable
+public partial interface IDrawing : ICustomizable
 {
     string Id { get; }
     int IdNumber { get; }

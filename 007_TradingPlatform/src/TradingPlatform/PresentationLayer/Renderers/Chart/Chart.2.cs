@@ -76,7 +76,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             alertsToolsCache = new AlertsToolsCache(this);
             dataCacheToolsManagers = new DataCacheToolsManagers(this);
-            NewToolStrategy = new DrawingToolStrategy(NewTool, this);
+            NewToolStrategy = new DrawingToolStrategy(DataCacheTool.Create, this);
             PowerTradesSettingsManager = new PowerTradesSettingsManager(this);
 
             priceScaleRendererSettings = new ChartPriceScaleRendererSettings();

@@ -100,7 +100,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 System.Drawing.SolidBrush br = new SolidBrush(backgroundColor ?? Application.Instance.Themes.SelectedTheme.WarningColor);
 
-                gr.FillRoundedRectangle(keyBoardRect, 9, string.Empty, br, default(Color), null, false, null, Font);
+                gr.DrawRoundRectangle(keyBoardRect, 9, string.Empty, br, default(Color), null, false, null, Font);
 
                 gr.DrawString(text, InfoWindowRenderer.MainFont,
                     new SolidBrush(Application.Instance.Themes.SelectedTheme.SecondaryBackColor), keyBoardRect, sf);

@@ -160,7 +160,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.ToolsRenderer?.TickAsync();
             this.VolumeAnalysisRenderersSet?.OnTickAsync();
             this.EndofBarRenderer?.OnTickAsync();
-            this.volumeBarsRenderer?.OnTickAsync();
+            this.volumeBarsRenderer?.CalculateVmaPoint();
         }
 
         public virtual void RefreshChart(bool reload=false)

@@ -53,7 +53,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Kept between Reload and StartNextStepLoading so each MoveNext continues from where the
         /// previous interval ended.
         /// </summary>
-        private IntervalGenerator intervalGenerator;
+        private ChartIntervalGenerator intervalGenerator;
 
         public override bool Visible
         {
@@ -472,7 +472,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     OnVisibleChange((bool)visibilityItem.Value);
 
                 if (groupSettings.GetItemByName(StringTable.SessionTemplateSettingName())?.Value is SelectItem sessionItem)
-                    CustomSessionTemplate = Core.Instance.CustomSessions[sessionItem.Value?.ToString()];
+                    CustomSessionTemplate = Core.Instance.CustomSessions[sessionItem.Value?.ToString()] as CustomSessionsContainer;
 
                 if (groupSettings.GetItemByName(StringTable.StepPeriodSettingName()) is SettingItemSelectorLocalized periodSelector)
                     StepValue = (StepProfilePeriod)(int)((SelectItem)periodSelector.Value).Value;

@@ -9,7 +9,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
     using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnalysis;
 
-    public class VolumeAnalysisRenderersSet : ICustomizable, IDisposable, IThemeChanged
+    public partial class VolumeAnalysisRenderersSet : ICustomizable, IDisposable, IThemeChanged
     {
         private readonly VolumeAnalysisRenderersGeneralSettings generalSettings;
         private readonly ChartBarStatisticRenderer timeStatisticRenderer;
