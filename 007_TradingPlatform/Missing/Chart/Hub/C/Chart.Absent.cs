@@ -35,26 +35,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>The bright (accent) colour of the selected theme.</summary>
         public static Color BrightColor => Application.Instance.Themes.SelectedTheme.AccentColor;
 
-        /// <summary>Loads the histories the chart asks for: through the request's symbol, the result handed to the callback.</summary>
-        public static readonly HistoryProvider ProviderAggregator = new HistoryProvider();
-
         /// <summary>The program has no interface dispatcher of its own: posted work runs where it is posted.</summary>
         public static readonly PostServices Services = new PostServices();
 
-        public sealed class HistoryProvider
-        {
-            public HistoricalData GetHistory(HistoryRequestParameters parameters, Action<HistoricalData> onLoaded)
-            {
-                var history = parameters?.Symbol?.GetHistory(parameters);
-                if (history != null)
-                    onLoaded?.Invoke(history);
-                return history;
-            }
-        }
-
         public sealed class PostServices
         {
-            public void Post(Action action) => action?.Invoke();
 
             public void PostWithPostToActiveWindow(Action action) => action?.Invoke();
         }

@@ -14,6 +14,7 @@ using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ChartTools;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings;
 using TradingPlatform.PresentationLayer.Renderers.Chart.ToolbarToolTypes;
+using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

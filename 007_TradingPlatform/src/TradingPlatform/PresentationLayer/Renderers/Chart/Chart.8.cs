@@ -99,7 +99,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             itemsList.Add(new NativeMenuItem
             {
                 Text = loc._(StandardLocKeys.Range, null, StandardLocKeys.Group),
-                Items = this.Model.GetAllowedRanges().Select(p => new NativeMenuItem(p.Key, (sender, args) => ((ChartMenuSenderItem)sender).ChangeDataRange(p.Value.Start, p.Value.End))).ToList()
+                Items = this.Model.GetAllowedRanges().Select(p => new ChartMenuSenderItem(p.Key, (sender, args) => ((ChartMenuSenderItem)sender).ChangeDataRange(p.Value.Start, p.Value.End)) { Chart = this }).ToList<NativeMenuItem>()
             });
 
             // Instrument is dereferenced here without a null check, unlike the order-entry guard

@@ -190,9 +190,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             Task.Factory.StartNew(() =>
             {
-                // History is applied through Utils.Services.Post, not directly on the background
+                // The chart's own loader reloads the history and applies it on this background
                 // thread.
-                var historicalData = Utils.ProviderAggregator.GetHistory(qrp, history => Utils.Services.Post(() => this.Model.SetHistory(history)));
+                LoadInternalCancellableHistory(qrp);
 
                 // This polls progress every 50 ms until it reaches 100 or the refresh is
                 // cancelled. A null progress object ends the wait at once.

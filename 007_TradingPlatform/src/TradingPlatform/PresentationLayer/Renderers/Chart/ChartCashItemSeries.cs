@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// dataBlocks record where contiguous runs start so time-to-position conversion can use a
     /// binary search over blocks.
     /// </summary>
-    public class ChartCashItemSeries : ChartBaseSeries
+    public partial class ChartCashItemSeries : ChartBaseSeries
     {
         #region Events
 

@@ -15,7 +15,7 @@ using TradingPlatform.PresentationLayer.Renderers.LadderView;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
-	public class ChartEndOfBarRenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentAccount
+	public partial class ChartEndOfBarRenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentAccount
 	{
 		private Chart chart;
 

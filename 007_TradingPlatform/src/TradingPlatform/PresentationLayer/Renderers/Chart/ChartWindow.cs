@@ -13,7 +13,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>
     /// Contains the main window for the chart, also represents overlays
     /// </summary>
-    public class ChartWindow : IDisposable, IChartWindow, ILifeless
+    public partial class ChartWindow : IDisposable, IChartWindow, ILifeless
     {
         //temporarily needed for chart trading drill-down, see via refs where it is getting used
         public bool HeaderVisible;

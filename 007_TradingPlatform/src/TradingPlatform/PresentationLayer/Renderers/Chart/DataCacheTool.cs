@@ -14,7 +14,7 @@ using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
-    public abstract class DataCacheTool : ICloneable, IDrawing, ICustomizable, ISaveAsTemplate, ISetAsDefault, IDisposable, IChartContextToolbar
+    public abstract partial class DataCacheTool : ICloneable, IDrawing, ICustomizable, ISaveAsTemplate, ISetAsDefault, IDisposable, IChartContextToolbar
     {
         private Font _font;
         private System.Drawing.Color _fontColor;
