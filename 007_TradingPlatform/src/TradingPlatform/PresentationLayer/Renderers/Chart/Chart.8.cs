@@ -418,9 +418,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     new ShowPositionsChartCommand(this).ToNativeMenuItem(this.CommandProcessor,NativeMenuClickType.Classic),
                     new ShowOrdersChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic),
-                    new ShowCloseChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic),
-                    new ShowMiddleChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic),
-                    new ShowOpenChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic),
+                    new ShowTakeProfitChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic),
+                    new ShowStopLossChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic),
+                    new ShowTradesChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic),
                     new NativeMenuSeparator(),
                     new NativeMenuItem
                     {
