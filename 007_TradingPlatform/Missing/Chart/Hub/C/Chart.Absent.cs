@@ -20,8 +20,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>"Press Ctrl and click to change the price": a trading object is under the cursor, no key held.</summary>
         private bool CanShowChangePriceTooltip() => this.IsTradingObjectHovered && this.HeldModifiers == NativeModifierKeys.None;
 
-        /// <summary>"Press Ctrl and click to change the stop limit": a trading object is under the cursor with Ctrl held.</summary>
-        private bool CanShowChangeStopLimitTooltip() => this.IsTradingObjectHovered && this.HeldModifiers == NativeModifierKeys.Control;
+        /// <summary>"Press Ctrl and click to change the stop limit": a stop-limit order is under the cursor, no key held.</summary>
+        private bool CanShowChangeStopLimitTooltip()
+            => this.EvnorixChartTradingToolsRenderer?.HoverTool is OrderTradingToolView { Order.OrderType.Behavior: OrderTypeBehavior.StopLimit }
+               && this.HeldModifiers == NativeModifierKeys.None;
 
         /// <summary>"Press Shift to select several objects": Ctrl held (trading) over a trading object, Shift not yet.</summary>
         private bool CanShowMultipleSelectionTooltip() => this.IsTradingObjectHovered && this.HeldModifiers == NativeModifierKeys.Control;
