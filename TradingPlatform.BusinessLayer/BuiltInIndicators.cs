@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The core's own indicators, made with their inputs set.</summary>
-public sealed class BuiltInIndicators
+public sealed partial class BuiltInIndicators
 {
     /// <summary>A moving average of a price over a period.</summary>
     public Indicator MA(int period, PriceType priceType, MaMode maMode, IndicatorCalculationType calculationType = IndicatorCalculationType.AllAvailableData)

@@ -15,7 +15,6 @@ using TradingPlatform.PresentationLayer.Plugins.ChartTools;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 using TradingPlatform.PresentationLayer.Renderers.Chart.ToolbarToolTypes;
-using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
