@@ -5,3 +5,5 @@ global using 낙냉 = 낙.BinanceVendorServices;
 global using 낙냰 = 낙.BinanceLastTradeInfo;
 global using 낙넆 = 낙.BinanceLastTradeInfoCollection;
 global using Level1UpdateFrequency = 낙.낙넇;
+global using 낙냑 = 낙.SymbolPriorityComparer;
+global using 낗냡 = BinanceVendor.StreamProviders.UserDataStreams.UserDataStreamBase;

@@ -1,24 +1,31 @@
 namespace 낗;
 
 using BinanceAPI.Clients.Abstractions;
+using BinanceAPI.Clients.Models.ApiLimits;
+using BinanceVendor.StreamProviders.UserDataStreams;
 using StreamConnectionManager.Models;
 
 /// <summary>
-/// The account stream processor of spot (and portfolio margin): the trading client, context and trading stream config
-/// the account's user-data stream is run with. Its users are the trading sub-vendors, which are not in this build.
+/// The listen-key account stream processor (the minimal spot builder's): ListenKeyUserDataStream with what it leaves
+/// to its subclass, opening the listen key (kept in the context's cache) and giving the trading stream config.
 /// </summary>
-internal class 낗냋 : 낙.낙냅
+internal class 낗냋 : ListenKeyUserDataStream
 {
+    private readonly IBinanceTradingClient client;
+    private readonly 낙.낙낱 context;
+    private readonly StreamConnectionManagerConfig config;
+
     public 낗냋(IBinanceTradingClient client, 낙.낙낱 context, StreamConnectionManagerConfig config)
+        : base(client, context, config)
     {
-        this.Client = client;
-        this.Context = context;
-        this.Config = config;
+        this.client = client;
+        this.context = context;
+        this.config = config;
     }
 
-    public IBinanceTradingClient Client { get; }
-
-    public 낙.낙낱 Context { get; }
-
-    public StreamConnectionManagerConfig Config { get; }
+    public override StreamConnectionManagerConfig 낿(CancellationToken cancellationToken)
+    {
+        this.context.Cache.ListenKey = 낙.낙내.낿(this.client.CreateListenKeyAsync(BinanceRequestPriority.High, cancellationToken), out _);
+        return this.config;
+    }
 }

@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer;
 /// <summary>
 /// Connection builder for spot (the base of the minimal spot builder 낗낚 and of margin 낗낺): the spot or testnet
 /// endpoints, spot limits and limiters, the spot clients, the spot message factory and the spot market data vendor.
-/// The trading sub-vendor (SpotTradingVendor on 낗낭) is not in this build, so 냭 builds none.
+/// The trading sub-vendor is SpotTradingVendor (on 낗낭), with the account's user-data stream.
 /// </summary>
 internal class 낗냴 : 낗납
 {
@@ -140,6 +140,52 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    /// <summary>The spot trading sub-vendor is not in this build: the connection has no trading.</summary>
-    public override 낙.낙냛 냭() => this;
+    /// <summary>
+    /// The account's user-data stream endpoint (the exchange's WebSocket API, 077's constant); a run can point the
+    /// connection at another server here.
+    /// </summary>
+    internal static string UserDataWssEndpoint { get; set; } = BinanceAPI.Business.BinanceAccountStreamConnectionAdapter.BaseSpotUserWssEndpoint;
+
+    /// <summary>The trading streams are the account's: signed with the secret key, on the user-data endpoint.</summary>
+    public override 낙.낙냛 냶()
+    {
+        base.냶();
+        this.낒냺낢 = new StreamConnectionManager.Business.StreamAdapterFactory(endpoint =>
+            new BinanceAPI.Business.BinanceAccountStreamConnectionAdapter(endpoint, this.낒냺낵.SecretKey, this.낒냺났, 낙.낙넊.SerializerSettings));
+
+        return this;
+    }
+
+    public override 낙.낙냛 냎()
+    {
+        base.냎();
+        this.낒냺낾 = this.낒냺낾 with { Endpoint = UserDataWssEndpoint };
+
+        return this;
+    }
+
+    /// <summary>The spot account's stream: subscribed on the WebSocket API under the API key.</summary>
+    public override 낙.낙냛 낷()
+    {
+        this.낒냺냱 = new global::BinanceVendor.StreamProviders.UserDataStreams.SpotUserDataStream(this.낒냺냻, this.낒냺낾);
+
+        return this;
+    }
+
+    /// <summary>The spot trading sub-vendor, with the keys' account; a connection without keys has no trading.</summary>
+    public override 낙.낙냛 냭()
+    {
+        if (string.IsNullOrEmpty(this.낒냺낵.ApiKey) || string.IsNullOrEmpty(this.낒냺낵.SecretKey))
+            return this;
+
+        this.낒냺낫 = new SpotTradingVendor(this.낒냺낾)
+        {
+            ApiClient = this.낒냺냝,
+            Context = this.낒냺냻,
+            Factory = this.낒냺냁,
+            AccountStreamProcessor = this.낒냺냱,
+        };
+
+        return this;
+    }
 }

@@ -1,4 +1,6 @@
 namespace 낙;
 
-/// <summary>Callback of a history load (nothing in the built code invokes it).</summary>
-internal delegate void 낙냍();
+using BinanceAPI.Models.Trading;
+
+/// <summary>Takes one part of a history load (a symbol's items, null when it failed); isLast marks the final part.</summary>
+internal delegate void 낙냍(IList<IBinanceUniqueObject> items, bool isLast);

@@ -25,4 +25,10 @@ internal static class 낙넊
             new BinanceTickerJsonConverter(),
         },
     };
+
+    /// <summary>
+    /// The user's texts of known exchange error messages, by message. Its texts are hidden strings absent from the
+    /// sources, so it holds none and every message stays as the exchange wrote it.
+    /// </summary>
+    public static IReadOnlyDictionary<string, string> ErrorsMap { get; } = new Dictionary<string, string>();
 }

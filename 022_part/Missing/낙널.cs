@@ -12,7 +12,7 @@ using TradingPlatform.BusinessLayer.Integration;
 /// order queries. This is the spot form; the per-market factories (낗냂 spot, 낗낤 futures, 낗낷 margin) override what
 /// differs.
 /// </summary>
-internal class 낙널
+internal partial class 낙널
 {
     private protected readonly 낙낱 낒넆냗;
 
@@ -118,7 +118,7 @@ internal class 낙널
     };
 
     /// <summary>
-    /// The order query of a new order: symbol, side, the order type's own id as the exchange's type, quantity, and
+    /// The order query of a new order: symbol, side, the exchange's name of the order type, quantity, and
     /// the prices the type uses. Limit-priced orders rest good-till-cancel unless the request names another time in
     /// force.
     /// </summary>
@@ -128,7 +128,7 @@ internal class 낙널
         {
             Symbol = parameters.Symbol?.Id,
             Side = parameters.Side == Side.Buy ? "BUY" : "SELL",
-            OrderType = parameters.OrderTypeId,
+            OrderType = ToExchangeOrderType(parameters.OrderTypeId),
             Quantity = (decimal)parameters.Quantity,
         };
 

@@ -9,7 +9,7 @@ namespace BinanceVendor.StreamProviders.UserDataStreams;
 /// <summary>
 /// Отвечает за получение потока пользовательских данных через websocket с биржи.
 /// </summary>
-internal class ListenKeyUserDataStream : UserDataStreamBase
+internal abstract class ListenKeyUserDataStream : UserDataStreamBase
 {
 	private readonly IBinanceTradingClient _tradingClient;
 	private readonly 낙낱 _context;

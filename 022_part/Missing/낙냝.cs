@@ -1,0 +1,92 @@
+namespace 낙;
+
+using BinanceVendor.Infrastructure;
+using StreamConnectionManager;
+using StreamConnectionManager.Abstractions;
+using StreamConnectionManager.Models;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+/// <summary>
+/// Base of the trading sub-vendors (낗낭 and its spot form SpotTradingVendor): it holds the connection's context and
+/// message factory, offers the order types, and joins the account's stream manager, whose config the subclass takes
+/// from its account stream processor (낒냰냬) before it connects. The subclass subscribes and unsubscribes the account's
+/// streams through 낿/낒 and gets their messages in OnMessage.
+/// </summary>
+internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListener
+{
+    private readonly StreamConnectionManagerConfig config;
+    private IStreamConnectionManager streamManager;
+
+    /// <summary>The config of the account's stream manager (the account stream processor's); the ctor's when not set.</summary>
+    private protected StreamConnectionManagerConfig? 낒냰냬;
+
+    protected 낙냝(StreamConnectionManagerConfig config)
+    {
+        this.config = config;
+        this.Id = Guid.NewGuid().ToString("N");
+    }
+
+    public 낙낱 Context { get; init; }
+
+    public 낙널 Factory { get; init; }
+
+    public string Id { get; }
+
+    private StreamConnectionManagerConfig StreamConfig => this.낒냰냬 ?? this.config;
+
+    public StreamConnectionManagerKey ManagerKey => new(this.StreamConfig.Endpoint, this.Context.Settings.StreamConnectionLibrary);
+
+    public override ConnectionResult Connect(ConnectRequestParameters parameters)
+    {
+        this.streamManager = StreamConnectionManagerFactory.RegisterListener(this, this.StreamConfig);
+        this.Disconnected = false;
+
+        return base.Connect(parameters);
+    }
+
+    public override void Disconnect()
+    {
+        if (this.streamManager != null)
+        {
+            StreamConnectionManagerFactory.UnregisterListener(this);
+            this.streamManager = null;
+        }
+
+        this.Disconnected = true;
+        base.Disconnect();
+    }
+
+    /// <summary>The exchange's plain order types: limit (good till cancel, immediate or cancel, fill or kill) and market.</summary>
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
+    {
+        new LimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+        new MarketOrderType(TimeInForce.IOC),
+    };
+
+    /// <summary>Subscribes the account's streams; the callback runs once the server confirmed them.</summary>
+    private protected void 낿(StreamMetadata[] streams, Action callback)
+    {
+        if (this.streamManager == null)
+        {
+            callback?.Invoke();
+            return;
+        }
+
+        this.streamManager.Subscribe(this, streams, callback);
+    }
+
+    private protected void 낒(StreamMetadata[] streams, Action callback)
+        => this.streamManager?.Unsubscribe(this, streams, callback);
+
+    /// <summary>The account stream failed its check: the sub-vendor counts as disconnected, so the connection's ping says so.</summary>
+    private protected void 냶() => this.Disconnected = true;
+
+    public virtual void OnMessage(StreamMetadata stream, object message)
+    {
+    }
+
+    public void OnStreamReconnected(StreamConnectionKey streamConnectionKey)
+    {
+    }
+}
