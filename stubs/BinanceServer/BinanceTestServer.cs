@@ -87,6 +87,17 @@ public sealed class BinanceTestServer : IAsyncDisposable
         Rest("POST", "/api/v3/order", 1, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.NewOrder(a, "spot", p, Now, false))));
         Rest("DELETE", "/api/v3/order", 1, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.CancelOrder(a, "spot", p, Now, false))));
         Rest("GET", "/api/v3/account", 20, ctx => Signed(ctx, (a, _) => SpotAccount(a)));
+        Rest("GET", "/api/v3/openOrders", 6, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "spot", false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)SpotOrder(o)).ToArray())));
+        Rest("GET", "/api/v3/order", 4, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.QueryOrder(a, "spot", p))));
+        // The referral check: a user is new while the account has placed no order; this server has no broker
+        // agreements, so no rebate works.
+        Rest("GET", "/sapi/v1/apiReferral/ifNewUser", 1, ctx => Signed(ctx, (a, p) => new JsonObject
+        {
+            ["apiAgentCode"] = TradingState.Get(p, "apiAgentCode"),
+            ["rebateWorking"] = false,
+            ["ifNewUser"] = Trading.OrderCount(a) == 0,
+            ["referrerId"] = 0,
+        }));
 
         // ---- portfolio margin, COIN-M (signed) ----
         Rest("POST", "/papi/v1/cm/order", 1, ctx => Signed(ctx, (a, p) => CmOrder(Trading.NewOrder(a, "cm", p, Now, false))));

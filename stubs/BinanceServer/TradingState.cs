@@ -150,6 +150,24 @@ public sealed class TradingState
         }
     }
 
+    /// <summary>An order of the account by its id (orderId) or client id (origClientOrderId), in any status.</summary>
+    public ServerOrder QueryOrder(Account account, string marketName, IDictionary<string, string> p)
+    {
+        var s = GetSymbol(Get(p, "symbol"));
+        var id = Get(p, "orderId");
+        var clientId = Get(p, "origClientOrderId");
+        lock (locker)
+            return account.Orders.FirstOrDefault(o => o.Market == marketName && !o.IsConditional && o.Symbol == s.Symbol
+                                                      && (id != null ? o.OrderId.ToString() == id : o.ClientOrderId == clientId))
+                   ?? throw new ApiError(400, -2013, "Order does not exist.");
+    }
+
+    public int OrderCount(Account account)
+    {
+        lock (locker)
+            return account.Orders.Count;
+    }
+
     public ServerOrder[] OpenOrders(Account account, string marketName, bool conditional, string symbol)
     {
         lock (locker)

@@ -1,0 +1,113 @@
+using TradingPlatform.BusinessLayer;
+
+namespace BinanceVendor.Tests;
+
+/// <summary>
+/// The spot profile ("{넁}") with an API key and secret: a second connection on the collection's replacement exchange,
+/// whose account holds 10000 USDT and 1 BTC. Orders go through the core as the platform places them.
+/// </summary>
+[Collection(SpotCollection.Name)]
+public sealed class SpotTradingTests
+{
+    private const string ApiKey = "spot-trader", SecretKey = "spot-trader-secret";
+    private static readonly object Gate = new();
+    private static Connection trading;
+
+    private readonly SpotFixture fixture;
+
+    public SpotTradingTests(SpotFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    private Connection Trading()
+    {
+        lock (Gate)
+        {
+            if (trading != null)
+                return trading;
+
+            fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
+            낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress;
+            var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == "{넁}");
+            var keys = new List<SettingItem>
+            {
+                new SettingItemGroup("{냧}", new List<SettingItem>
+                {
+                    new SettingItemString("{넌냉}", ApiKey, 0),
+                    new SettingItemPassword("{넌넆}", new PasswordHolder(SecretKey, false, null), 0),
+                }, 0),
+            };
+            var connection = Core.Instance.Connections.CreateConnection(info, keys);
+            var result = connection.Connect();
+            Assert.True(result.Success, result.Message);
+            return trading = connection;
+        }
+    }
+
+    [Fact]
+    public void Lists_the_account_and_its_balances_valued_at_the_exchanges_prices()
+    {
+        var connection = Trading();
+
+        Assert.Single(connection.BusinessObjects.Accounts);
+        Assert.Contains("GET /api/v3/account", fixture.Server.Requests);
+
+        var balances = connection.Vendor.GetCryptoAssetBalances(CancellationToken.None);
+        var btc = balances.Single(b => b.AssetId == "BTC");
+        // BTC is valued through the BTCUSDT price the exchange gives (its mid, 30000).
+        Assert.Equal((1d, 0d, 1d, 30000d), (btc.AvailableBalance, btc.ReservedBalance, btc.TotalBalance, btc.TotalInUSD));
+        Assert.Equal(10000d, balances.Single(b => b.AssetId == "USDT").AvailableBalance);
+    }
+
+    [Fact]
+    public void Places_and_cancels_a_spot_limit_order()
+    {
+        var connection = Trading();
+        var btc = connection.BusinessObjects.GetSymbol("BTCUSDT");
+        var account = connection.BusinessObjects.Accounts.Single();
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 29000, Quantity = 0.01, TimeInForce = TimeInForce.GTC,
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        SpotFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) != null, "the order");
+        var order = Core.Instance.GetOrderById(placed.OrderId, connection.Id);
+        Assert.Equal((29000d, 0.01, Side.Buy, OrderType.Limit), (order.Price, order.TotalQuantity, order.Side, order.OrderTypeId));
+
+        // The exchange holds it as a resting LIMIT order, its cost locked; the open orders list has it.
+        var serverOrder = fixture.Server.Trading.OpenOrders(fixture.Server.Trading.TryGetAccount(ApiKey, out var a) ? a : null, "spot", false, "BTCUSDT").Single();
+        Assert.Equal(("LIMIT", 290m), (serverOrder.Type, a.Balances["USDT"].Locked));
+        Assert.Contains(connection.Vendor.GetPendingOrders(CancellationToken.None), o => o.OrderId == placed.OrderId);
+
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        SpotFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) == null, "the order to leave");
+        Assert.Equal(("CANCELED", 0m), (serverOrder.Status, a.Balances["USDT"].Locked));
+
+        // The vendor no longer holds the order: a second cancel is refused before it reaches the exchange.
+        var requests = fixture.Server.Requests.Count(r => r == "DELETE /api/v3/order");
+        var again = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Failure, again.Status);
+        Assert.EndsWith(placed.OrderId, again.Message);
+        Assert.Equal(requests, fixture.Server.Requests.Count(r => r == "DELETE /api/v3/order"));
+    }
+
+    [Fact]
+    public void An_order_the_exchange_refuses_fails_with_its_message_and_symbol()
+    {
+        var connection = Trading();
+        var btc = connection.BusinessObjects.GetSymbol("BTCUSDT");
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = btc, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = OrderType.Limit,
+            Price = 29000, Quantity = 5, TimeInForce = TimeInForce.GTC,
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
+        Assert.Contains("insufficient balance", placed.Message);
+        Assert.Contains("BTCUSDT", placed.Message);
+    }
+}
