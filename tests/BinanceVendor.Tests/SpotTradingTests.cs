@@ -37,6 +37,8 @@ public sealed class SpotTradingTests
                     new SettingItemString("{넌냉}", ApiKey, 0),
                     new SettingItemPassword("{넌넆}", new PasswordHolder(SecretKey, false, null), 0),
                 }, 0),
+                // Open orders are checked against the exchange every 10 seconds (the least the setting allows).
+                new SettingItemGroup("{넑}", new List<SettingItem> { new SettingItemInteger("{넌냈}", 10, 0) }, 0),
             };
             var connection = Core.Instance.Connections.CreateConnection(info, keys);
             var result = connection.Connect();
@@ -109,5 +111,27 @@ public sealed class SpotTradingTests
         Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
         Assert.Contains("insufficient balance", placed.Message);
         Assert.Contains("BTCUSDT", placed.Message);
+    }
+
+    [Fact]
+    public void An_order_cancelled_at_the_exchange_leaves_the_platform_at_the_next_check()
+    {
+        var connection = Trading();
+        var account = fixture.Server.Trading.TryGetAccount(ApiKey, out var a) ? a : null;
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Sell,
+            OrderTypeId = OrderType.Limit, Price = 31000, Quantity = 0.01, TimeInForce = TimeInForce.GTC,
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        SpotFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) != null, "the order");
+
+        // Cancelled by another client of the account: the open orders no longer list it, and the order's own query
+        // says it ended, so the vendor closes it.
+        fixture.Server.Trading.CancelOrder(account, "spot", new Dictionary<string, string> { ["symbol"] = "BTCUSDT", ["orderId"] = placed.OrderId },
+            DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), false);
+
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) == null, TimeSpan.FromSeconds(30)), "the order stayed");
+        Assert.Contains("GET /api/v3/order", fixture.Server.Requests);
     }
 }
