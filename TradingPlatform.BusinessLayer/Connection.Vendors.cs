@@ -76,6 +76,9 @@ public partial class Connection
     {
         if (!this.Connected || this.Vendor == null)
             return TradingOperationResult.CreateError(parameters.RequestId, $"Connection '{this.Name}' is not connected");
+        // the risk plans assigned to the order's account (046's risk management panel) refuse it before the vendor
+        if (parameters is PlaceOrderRequestParameters placeOrder && Core.Instance.RiskManager.CheckOrder(placeOrder) is { } riskRefusal)
+            return TradingOperationResult.CreateError(parameters.RequestId, riskRefusal);
         TradingOperationResult result;
         this.OnRequest(parameters);
         try

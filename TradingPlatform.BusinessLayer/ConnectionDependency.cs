@@ -32,6 +32,7 @@ public enum ConnectionDependencyBehavior
     OnlyOnePluginInstance = NonNull,
     ActiveConnectionsOnlyForStart = NonNull,
     Disable = None, // the copy-trading panel's name (lct)
+    AllCases = NonNull, // risk: the risk panel's name (its assignments' connections, every state change)
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

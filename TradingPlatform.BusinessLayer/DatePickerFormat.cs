@@ -10,4 +10,6 @@ public enum DatePickerFormat
     DateAndTimeSeconds,
     /// <summary>The date alone (the name some panels use for Date).</summary>
     DateOnly = Date,
+    /// <summary>The time of day (the risk rules' time pickers).</summary>
+    Time = LongTime,
 }

@@ -1,13 +1,13 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>The user's risk plans and their assignments, kept as settings groups (one per plan) with the host's settings.</summary>
-public sealed class RiskManager
+public sealed partial class RiskManager
 {
     private readonly object locker = new();
     private List<SettingItem> plans = new();
 
     /// <summary>The plans were replaced.</summary>
-    public event EventHandler RiskPlansChanged;
+    public event Action RiskPlansChanged;
 
     /// <summary>The risk plans as settings; setting them replaces the plans.</summary>
     public IList<SettingItem> Settings
@@ -21,7 +21,7 @@ public sealed class RiskManager
         {
             lock (this.locker)
                 this.plans = value?.Where(i => i != null).ToList() ?? new List<SettingItem>();
-            this.RiskPlansChanged?.Invoke(this, EventArgs.Empty);
+            this.RiskPlansChanged?.Invoke();
         }
     }
 }

@@ -85,7 +85,7 @@ namespace RiskManagementPanel
         /// them, so the cell shows the upper-cased localized "All". Edit, Clone and Delete have no
         /// value and format as "N/A".
         /// </summary>
-        public override (object Value, string FormattedValue) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool requireFormattedValue = true, bool showUnit = true)
         {
             string formattedValue = null;
             object value = columnIndex switch
