@@ -18,7 +18,10 @@ public sealed partial class RiskManager
         get
         {
             lock (this.locker)
+            {
+                this.EnsureLoaded();
                 return this.riskRulesPlans.ToList();
+            }
         }
     }
 
@@ -27,7 +30,10 @@ public sealed partial class RiskManager
         get
         {
             lock (this.locker)
+            {
+                this.EnsureLoaded();
                 return this.riskRulesAssignments.ToList();
+            }
         }
     }
 
@@ -37,7 +43,10 @@ public sealed partial class RiskManager
     public bool TryGetRiskRulesPlan(string id, out RiskRulesPlan plan)
     {
         lock (this.locker)
+        {
+            this.EnsureLoaded();
             plan = this.riskRulesPlans.FirstOrDefault(p => p.Id == id);
+        }
         return plan != null;
     }
 
@@ -48,9 +57,11 @@ public sealed partial class RiskManager
             return false;
         lock (this.locker)
         {
+            this.EnsureLoaded();
             if (this.riskRulesPlans.Any(p => p.Id == plan.Id || p.Name == plan.Name))
                 return false;
             this.riskRulesPlans.Add(plan);
+            this.Store();
         }
         this.RiskPlansChanged?.Invoke();
         return true;
@@ -63,10 +74,12 @@ public sealed partial class RiskManager
             return false;
         lock (this.locker)
         {
+            this.EnsureLoaded();
             int index = this.riskRulesPlans.FindIndex(p => p.Id == id);
             if (index < 0 || this.riskRulesPlans[index].IsBlocked || this.riskRulesPlans.Any(p => p.Id != id && p.Name == plan.Name))
                 return false;
             this.riskRulesPlans[index] = plan;
+            this.Store();
         }
         this.RiskPlansChanged?.Invoke();
         return true;
@@ -77,10 +90,12 @@ public sealed partial class RiskManager
     {
         lock (this.locker)
         {
+            this.EnsureLoaded();
             var plan = this.riskRulesPlans.FirstOrDefault(p => p.Id == id);
             if (plan == null || plan.IsBlocked || this.riskRulesAssignments.Any(a => a.ContainerId == id))
                 return false;
             this.riskRulesPlans.Remove(plan);
+            this.Store();
         }
         this.RiskPlansChanged?.Invoke();
         return true;
@@ -93,9 +108,11 @@ public sealed partial class RiskManager
             return false;
         lock (this.locker)
         {
+            this.EnsureLoaded();
             if (!this.riskRulesPlans.Any(p => p.Id == assignment.ContainerId) || this.riskRulesAssignments.Any(a => a.UniqueId == assignment.UniqueId))
                 return false;
             this.riskRulesAssignments.Add(assignment);
+            this.Store();
         }
         return true;
     }
@@ -107,12 +124,14 @@ public sealed partial class RiskManager
             return false;
         lock (this.locker)
         {
+            this.EnsureLoaded();
             int index = this.riskRulesAssignments.FindIndex(a => a.UniqueId == assignmentId);
             var newPlan = this.riskRulesPlans.FirstOrDefault(p => p.Id == assignment.ContainerId);
             if (index < 0 || newPlan == null || newPlan.IsBlocked || this.IsBlocked(this.riskRulesAssignments[index])
                 || this.riskRulesAssignments.Any(a => a.UniqueId == assignment.UniqueId && a.UniqueId != assignmentId))
                 return false;
             this.riskRulesAssignments[index] = assignment;
+            this.Store();
         }
         return true;
     }
@@ -122,10 +141,12 @@ public sealed partial class RiskManager
     {
         lock (this.locker)
         {
+            this.EnsureLoaded();
             var assignment = this.riskRulesAssignments.FirstOrDefault(a => a.UniqueId == assignmentId);
-            if (assignment == null || this.IsBlocked(assignment))
+            if (assignment == null || this.IsBlocked(assignment) || !this.riskRulesAssignments.Remove(assignment))
                 return false;
-            return this.riskRulesAssignments.Remove(assignment);
+            this.Store();
+            return true;
         }
     }
 
@@ -146,6 +167,7 @@ public sealed partial class RiskManager
         List<(RiskRulesAssignment Assignment, RiskRulesPlan Plan)> covering;
         lock (this.locker)
         {
+            this.EnsureLoaded();
             if (this.riskRulesAssignments.Count == 0)
                 return null;
             covering = this.riskRulesAssignments
@@ -164,6 +186,8 @@ public sealed partial class RiskManager
                 if (refusal == null)
                     continue;
                 plan.StartBlocking(context.UtcNow);
+                lock (this.locker)
+                    this.Store(); // the lock's start is kept with the settings
                 return $"Risk plan '{plan.Name}': {refusal}";
             }
         return null;

@@ -10,7 +10,7 @@ namespace TradingPlatform.BusinessLayer.RiskManagement;
 /// </summary>
 public class RiskRulesPlan : IContainer, ICloneable
 {
-    public string Id { get; private set; } = Guid.NewGuid().ToString("N");
+    public string Id { get; internal set; } = Guid.NewGuid().ToString("N");
 
     public string Name { get; set; }
 
@@ -23,7 +23,7 @@ public class RiskRulesPlan : IContainer, ICloneable
     public int BlockDurationSecond => (int)this.BlockSettigsPeriod;
 
     /// <summary>When the lock started (default: never).</summary>
-    public DateTime StartBlockingTimeUTC { get; private set; }
+    public DateTime StartBlockingTimeUTC { get; internal set; }
 
     /// <summary>Whether the plan's settings are locked now.</summary>
     public bool IsBlocked => this.StartBlockingTimeUTC != default

@@ -15,7 +15,7 @@ public class RiskTestVendor : Vendor
 {
     public const string VENDOR_NAME = "Risk test vendor";
     /// <summary>One account per test: the plans a test assigns (some stay locked) touch no other test.</summary>
-    public static readonly string[] AccountIds = { "RISK-LIST", "RISK-QTY", "RISK-LOSS", "RISK-DELETE", "RISK-WORKING" };
+    public static readonly string[] AccountIds = { "RISK-LIST", "RISK-QTY", "RISK-LOSS", "RISK-DELETE", "RISK-WORKING", "RISK-SAVED" };
 
     public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
 
@@ -207,6 +207,26 @@ public class RiskManagementPanelTests
         Assert.Equal(TradingOperationResultStatus.Success, Buy(symbol, account, 2).Status);
         Assert.Equal(TradingOperationResultStatus.Failure, Buy(symbol, account, 2).Status);
         Assert.Equal(TradingOperationResultStatus.Success, Buy(NewSymbol(), account, 2).Status);
+    }
+
+    [Fact]
+    public void A_locked_plan_comes_back_locked_from_the_hosts_saved_settings()
+    {
+        const string account = "RISK-SAVED";
+        var (plan, assignment) = Assign<DayLossRiskRule>(account, r => r.Value = -100, blockSettings: true);
+        var symbol = NewSymbol();
+        Vendor.PushTrade(symbol.Id, account, -120);
+        Assert.Equal(TradingOperationResultStatus.Failure, Buy(symbol, account, 1).Status);
+
+        // 037's settings manager saves the settings and sets them back at the next start
+        Risk.Settings = Risk.Settings.ToList();
+        Assert.True(Risk.TryGetRiskRulesPlan(plan.Id, out var loaded));
+        Assert.NotSame(plan, loaded);
+        Assert.True(loaded.IsBlocked);
+        Assert.Equal(-100, loaded.Rules.OfType<DayLossRiskRule>().Single(r => r.IsActive).Value);
+        Assert.Contains(Risk.RiskRulesAssignments, a => a.UniqueId == assignment.UniqueId && a.AccountId == account);
+        Assert.False(Risk.TryRemoveRiskRulesAssignment(assignment.UniqueId));
+        Assert.Equal(TradingOperationResultStatus.Failure, Buy(symbol, account, 1).Status);
     }
 
     [Fact]

@@ -6,7 +6,7 @@ namespace TradingPlatform.BusinessLayer.Abstractions.Misc;
 /// </summary>
 public abstract class Assignment
 {
-    public string UniqueId { get; protected set; } = Guid.NewGuid().ToString("N");
+    public string UniqueId { get; protected internal set; } = Guid.NewGuid().ToString("N");
     public string ContainerId { get; set; }
     public string ConnectionId { get; set; }
     public string ExchangeId { get; set; }
