@@ -218,8 +218,14 @@ public class RiskManagementPanelTests
         Vendor.PushTrade(symbol.Id, account, -120);
         Assert.Equal(TradingOperationResultStatus.Failure, Buy(symbol, account, 1).Status);
 
-        // 037's settings manager saves the settings and sets them back at the next start
-        Risk.Settings = Risk.Settings.ToList();
+        // 037's settings manager saves the settings as XML and sets them back at the next start
+        var saved = Risk.Settings.Select(i => i.ToXElement()).ToList();
+        Risk.Settings = saved.Select(x =>
+        {
+            var item = (SettingItem)SettingItem.DesserrializationFabric(x);
+            item.FromXElement(x, null);
+            return item;
+        }).ToList();
         Assert.True(Risk.TryGetRiskRulesPlan(plan.Id, out var loaded));
         Assert.NotSame(plan, loaded);
         Assert.True(loaded.IsBlocked);
