@@ -33,6 +33,7 @@ public enum ConnectionDependencyBehavior
     ActiveConnectionsOnlyForStart = NonNull,
     Disable = None, // the copy-trading panel's name (lct)
     DependOn = NonNull, // 046's sessions manager: the listed connections (h/sessions)
+    AllCases = NonNull, // risk: the risk panel's name (its assignments' connections, every state change)
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

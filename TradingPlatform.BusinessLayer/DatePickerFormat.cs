@@ -12,4 +12,6 @@ public enum DatePickerFormat
     DateOnly = Date,
     /// <summary>A time of day (046's sessions manager: session open and close).</summary>
     Time = ShortTime,
+    /// <summary>The time of day (the risk rules' time pickers).</summary>
+    Time = LongTime,
 }
