@@ -9,28 +9,23 @@ namespace TradingPlatform.BusinessLayer;
 /// </summary>
 public class CustomSessionsAssignment : Assignment
 {
-    public override string UniqueId { get; set; } = Guid.NewGuid().ToString("N");
-    public string ContainerId { get; set; }
-    public override string ConnectionId { get; set; }
-    public override string ExchangeId { get; set; }
-    public override string SymbolId { get; set; }
-    public override bool IsActive { get; set; } = true;
-
-    public CustomSessionsAssignment(string containerId) => this.ContainerId = containerId;
+    public CustomSessionsAssignment(string containerId)
+        : base(containerId, null, null, null, null)
+    {
+    }
 
     /// <summary>A copy of the assignment (same id).</summary>
     public CustomSessionsAssignment(CustomSessionsAssignment other)
+        : base(other.ContainerId, other.ConnectionId, other.ExchangeId, other.SymbolId, other.AccountId)
     {
         this.UniqueId = other.UniqueId;
-        this.ContainerId = other.ContainerId;
-        this.ConnectionId = other.ConnectionId;
-        this.ExchangeId = other.ExchangeId;
-        this.SymbolId = other.SymbolId;
         this.IsActive = other.IsActive;
     }
 
     /// <summary>The assigned template, looked up in the program's templates.</summary>
-    public override ISessionsContainer Container => this.ContainerId == null ? null : Core.Instance.CustomSessions[this.ContainerId];
+    public new ISessionsContainer Container => this.ContainerId == null ? null : Core.Instance.CustomSessions[this.ContainerId];
+
+    protected override IContainer GetContainer() => this.Container;
 
     public override bool Equals(object obj) => obj is CustomSessionsAssignment other && other.ContainerId == this.ContainerId
         && other.ConnectionId == this.ConnectionId && other.ExchangeId == this.ExchangeId && other.SymbolId == this.SymbolId;

@@ -10,8 +10,6 @@ public enum DatePickerFormat
     DateAndTimeSeconds,
     /// <summary>The date alone (the name some panels use for Date).</summary>
     DateOnly = Date,
-    /// <summary>A time of day (046's sessions manager: session open and close).</summary>
+    /// <summary>A time of day (046's sessions manager: session open and close; the risk rules' time pickers).</summary>
     Time = ShortTime,
-    /// <summary>The time of day (the risk rules' time pickers).</summary>
-    Time = LongTime,
 }

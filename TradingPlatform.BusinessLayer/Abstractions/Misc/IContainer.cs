@@ -10,9 +10,4 @@ public interface IContainer : IComparable
     string Name { get; }
 
     int IComparable.CompareTo(object obj) => obj is IContainer other ? string.Compare(this.Name, other.Name, StringComparison.CurrentCulture) : 1;
-/// <summary>A named template an <see cref="Assignment"/> points at (e.g. a risk rules plan).</summary>
-public interface IContainer
-{
-    string Id { get; }
-    string Name { get; }
 }
