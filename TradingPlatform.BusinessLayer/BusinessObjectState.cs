@@ -23,4 +23,8 @@ public enum BusinessObjectState
     // the TPO chart's names (h/chartb): a symbol being removed, a symbol still being built
     PendingDelete = 50,
     Building = 51,
+    // 046's backtest panel (h/backtest): a symbol of a live connection (only those get fee parameters); a hidden symbol,
+    // never offered as the strategy's symbol (nothing here hides one)
+    Fair = Real,
+    Hidden = 202,
 }

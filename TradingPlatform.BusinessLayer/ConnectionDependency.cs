@@ -32,6 +32,8 @@ public enum ConnectionDependencyBehavior
     OnlyOnePluginInstance = NonNull,
     ActiveConnectionsOnlyForStart = NonNull,
     Disable = None, // the copy-trading panel's name (lct)
+    /// <summary>Depends on the listed connections, any of them (046's backtest panel: its symbols' connections).</summary>
+    OneOrMore = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -19,4 +19,6 @@ public enum ConnectionType
     Emulator = 103,
     Zen = 104,
     BluZen = 105,
+    // a connection opening a saved backtest result (046's backtest panel, h/backtest)
+    Backtester = 106,
 }

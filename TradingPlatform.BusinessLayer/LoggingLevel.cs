@@ -25,4 +25,5 @@ public enum LoggingLevel
     Strategy,
     Helpers,
     UI, // the chart trading tools' messages to the user (h/chartE)
+    Medium = Warning, // 046's backtest panel: a result folder it can't read (h/backtest)
 }

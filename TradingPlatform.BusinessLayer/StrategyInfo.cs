@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A strategy class the registry found.</summary>
-public class StrategyInfo : ScriptInfo
+public partial class StrategyInfo : ScriptInfo
 {
     public StrategyInfo(Type type, string name)
         : base(type, name)

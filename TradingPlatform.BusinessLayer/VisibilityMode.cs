@@ -62,4 +62,9 @@ public enum VisibilityMode
     // the TPO chart's names (h/chartb): its saved vertical-scale bounds, its read-only row-size setting
     Manual = 300,
     ReadOnly = 301,
+    // 046's backtest panel (h/backtest): its saved state, kept in settings, not shown; an optimizer's state shown, not
+    // edited; an optimizer's progress counter not shown
+    HideAlways = HiddenInGUI,
+    VisibleDisabled = DisplayOnly,
+    NoDispaly = HiddenInGUI,
 }

@@ -25,4 +25,12 @@ public enum HistoryPlayerSpeed
     Timer = Normal,
     Pause = OnTick,
     Maximum = FastForward,
+    // 046's backtest panel's names (h/backtest): one quote per step request; with a delay; all at once; in the
+    // background (quick backtests, no delay)
+    Step = OnTick,
+    DoOnce = OnTick,
+    DelayedAutoPlay = Normal,
+    FullAutoPlay = FastForward,
+    Max = FastForward,
+    RealTime = TimeDelay,
 }

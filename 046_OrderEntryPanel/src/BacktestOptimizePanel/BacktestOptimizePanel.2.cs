@@ -1,11 +1,11 @@
-using BacktesOptimizePanel.Models;
-using BacktesOptimizePanel.PresentationObject;
+using BacktestOptimizePanel.Model;
+//using BacktesOptimizePanel.PresentationObject;
 using System.Reflection;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Backtesting;
-using TradingPlatform.BusinessLayer.Strategies;
-using TradingPlatform.BusinessLayer.Strategies.Optimization;
-using TradingPlatform.BusinessLayer.Strategies.Templates.BarIndexSequence;
+//using TradingPlatform.BusinessLayer.Backtesting;
+//using TradingPlatform.BusinessLayer.Strategies;
+//using TradingPlatform.BusinessLayer.Strategies.Optimization;
+//using TradingPlatform.BusinessLayer.Strategies.Templates.BarIndexSequence;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
@@ -23,7 +23,12 @@ namespace BacktestOptimizePanel
 		Finished,
 		Cancelling,
 		Cancelled,
-		Error
+		Error,
+		// the names the optimizer and the run read: nothing sets Pausing or Resuming; Preparing is a new result (its
+		// constructor sets Ready)
+		Pausing,
+		Resuming,
+		Preparing = Ready
 	}
 
     /// <summary>

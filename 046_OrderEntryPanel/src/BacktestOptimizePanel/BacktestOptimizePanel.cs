@@ -305,16 +305,16 @@ namespace BacktestOptimizePanel
             {
                 Rows = new List<NativeGridItemDefinitionDefinition>
                 {
-                    new NativeGridItemDefinitionDefinition(IsStar: false, Value: 0),
-                    new NativeGridItemDefinitionDefinition(IsStar: false, Value: 50),
-                    new NativeGridItemDefinitionDefinition(IsStar: true, Value: 100),
-                    new NativeGridItemDefinitionDefinition(IsStar: false, Value: 50)
+                    new NativeGridItemDefinitionDefinition(autoSize: false, size: 0),
+                    new NativeGridItemDefinitionDefinition(autoSize: false, size: 50),
+                    new NativeGridItemDefinitionDefinition(autoSize: true, size: 100),
+                    new NativeGridItemDefinitionDefinition(autoSize: false, size: 50)
                 },
                 Columns = new List<NativeGridItemDefinitionDefinition>
                 {
-                    new NativeGridItemDefinitionDefinition(IsStar: false, Value: 50),
-                    new NativeGridItemDefinitionDefinition(IsStar: true, Value: 100),
-                    new NativeGridItemDefinitionDefinition(IsStar: false, Value: 50)
+                    new NativeGridItemDefinitionDefinition(autoSize: false, size: 50),
+                    new NativeGridItemDefinitionDefinition(autoSize: true, size: 100),
+                    new NativeGridItemDefinitionDefinition(autoSize: false, size: 50)
                 }
             });
             Window.Browser.Layout.Row = 0;

@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer.Serialization;
 using TradingPlatform.BusinessLayer.Utils;
 using BacktestOptimizePanel.Model;
 using SimulationEnvironmentControls.Models;
-using SimulationEnvironmentControls.Utils;
+//using SimulationEnvironmentControls.Utils;
 using System.Linq;
 using System.IO;
 using System;
@@ -64,7 +64,7 @@ namespace BacktestOptimizePanel
         {
             // Messages from every connection arrive here; the handler drops those whose
             // ConnectionId is not this run's connection.
-            Core.Instance.SubscribeToCustomMessages(OnReciveCustomMessage, ConsoleTransportProtocol.BacktestingResultCustormMessage.TYPE, ConsoleTransportProtocol.StrategyMetricsCustomMessage.TYPE, ConsoleTransportProtocol.StrategyLogCustomMessage.TYPE, CustomMessageEmulatorProgress.TYPE, CustomMessageAllQuotesHaveBeenSent.TYPE);
+            Core.Instance.SubscribeToCustomMessages(OnReciveCustomMessage, ConsoleTransportProtocol.BacktestingResultCustormMessage.MESSAGE_ID, ConsoleTransportProtocol.StrategyMetricsCustomMessage.MESSAGE_ID, ConsoleTransportProtocol.StrategyLogCustomMessage.MESSAGE_ID, CustomMessageEmulatorProgress.MESSAGE_ID, CustomMessageAllQuotesHaveBeenSent.MESSAGE_ID);
             this.bactestingIteractionOptions = bactestingIteractionOptions;
             this.existedConsoleProcessInfo = existedConsoleProcessInfo;
             this.snapshotData = snapshotData;
@@ -290,7 +290,7 @@ namespace BacktestOptimizePanel
             NewLog?.Invoke(new LoggerEvent()
             {
                 Date = Core.Instance.TimeUtils.DateTimeUtcNow,
-                Event = e.Progress,
+                Event = e.Connection.ConnectingProgress,
                 Type = LoggingLevel.Information
             });
         }

@@ -1,7 +1,7 @@
-using BacktesOptimizePanel.Models;
+using BacktestOptimizePanel.Model;
 using Newtonsoft.Json;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Backtesting;
+//using TradingPlatform.BusinessLayer.Backtesting;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 

@@ -52,7 +52,7 @@ internal sealed class DataToResumeOptimization
 			throw new Exception("No backtesting environment");
 		}
 
-		double version;
+		Version version;
 		backtestingEnvironment = new BacktestingEnvironment
 		{
 				Settings = Serializer.DeserializeXML(backtestingEnvironmentStrategyPath, out version, SettingItem.DesserrializationFabric)

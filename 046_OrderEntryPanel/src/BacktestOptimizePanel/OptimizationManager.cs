@@ -150,7 +150,7 @@ namespace BacktestOptimizePanel
                     // A deep copy is taken each pass so parallel backtests never share setting
                     // objects, and one candidate's values never leak into the next.
                     var settings = srategySettings.DeepCopy().ToList();
-                    foreach (var item in paramters.recalculationData)
+                    foreach (var item in paramters.Item2)
                     {
                         var settingItem = settings.GetItemByName(item.Key);
 
@@ -178,14 +178,14 @@ namespace BacktestOptimizePanel
                         {
                             HistoryPlayerSpeed = HistoryPlayerSpeed.Max,
                         },
-                    });
+                    }, null);
 
                     backtestResult.Metadata.OptimizationId = this.currentOptimizeId;
 
                     this.backtestResultsHolder.AddResult(backtestResult);
                     // Filled before the state handler is attached and the run started, so the
                     // finish handler can always find the parameter id.
-                    this.prametersMap[backtestResult.Metadata.Id] = paramters.id;
+                    this.prametersMap[backtestResult.Metadata.Id] = paramters.key;
                     backtestResult.StateChanged += this.BacktestResult_BacktestingFinished;
 
                     backtestResult.interaction.Start();

@@ -1,12 +1,12 @@
-using BacktesOptimizePanel.Models;
-using BacktesOptimizePanel.PresentationObject;
+using BacktestOptimizePanel.Model;
+//using BacktesOptimizePanel.PresentationObject;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Backtesting;
-using TradingPlatform.BusinessLayer.Strategies;
-using TradingPlatform.BusinessLayer.Strategies.Optimization;
-using TradingPlatform.BusinessLayer.Strategies.Templates.BarIndexSequence;
+//using TradingPlatform.BusinessLayer.Backtesting;
+//using TradingPlatform.BusinessLayer.Strategies;
+//using TradingPlatform.BusinessLayer.Strategies.Optimization;
+//using TradingPlatform.BusinessLayer.Strategies.Templates.BarIndexSequence;
 using TradingPlatform.BusinessLayer.Utils;
-using TradingPlatform.PresentationLayer.Exceptions;
+//using TradingPlatform.PresentationLayer.Exceptions;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 
@@ -19,6 +19,9 @@ namespace BacktestOptimizePanel
     {
         Ready,
         Processing,
-        Paused
+        Paused,
+        // the panel's names: finalizing, which nothing sets; not started (Ready)
+        Finalizing,
+        NotStarted = Ready
     }
 }

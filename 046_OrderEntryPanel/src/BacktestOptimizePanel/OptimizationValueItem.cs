@@ -31,19 +31,19 @@ namespace BacktestOptimizePanel
                 // partial or mistyped list leaves the other fields unchanged.
                 if (value.GetItemByName("Key") is SettingItemString keyItem)
                 {
-                    Key = keyItem.Value;
+                    Key = (string)keyItem.Value;
                 }
                 if (value.GetItemByName("Min") is SettingItemDouble minItem)
                 {
-                    Min = minItem.Value;
+                    Min = (double)minItem.Value;
                 }
                 if (value.GetItemByName("Max") is SettingItemDouble maxItem)
                 {
-                    Max = maxItem.Value;
+                    Max = (double)maxItem.Value;
                 }
                 if (value.GetItemByName("Increment") is SettingItemDouble incrementItem)
                 {
-                    Increment = incrementItem.Value;
+                    Increment = (double)incrementItem.Value;
                 }
             }
         }

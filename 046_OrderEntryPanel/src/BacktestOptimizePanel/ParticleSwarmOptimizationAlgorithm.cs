@@ -123,7 +123,7 @@ namespace BacktestOptimizePanel
             resetEvent.Set();
         }
 
-        public override (string key,IEnumerable<OptimizationParametrValue> values) GetParamtersForTargetCalucation(CancellationToken token)
+        public override (string key,IEnumerable<OptimizationParametrValue>) GetParamtersForTargetCalucation(CancellationToken token)
         {
             // processedParticlesCount must be below particles.Length here. The reset event
             // enforces this only for callers that wait in IsFinished first.

@@ -223,4 +223,8 @@ public static class SnapshotUtils
             symbolMessages: symbols,
             dayBarMessages: dayBars);
     }
+
+    /// <summary>The snapshot of one account (046's backtest panel: its environment has a single account).</summary>
+    public static SnapshotData PrepareSnapshot(this IEnumerable<SymbolItem> symbolItems, double initialBalance)
+        => PrepareSnapshot(symbolItems, initialBalance, 1);
 }

@@ -2,6 +2,7 @@ namespace BacktestOptimizePanel.TableItems
 {
     using System.Collections.Generic;
     using System.Globalization;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Renderers.Table;
 

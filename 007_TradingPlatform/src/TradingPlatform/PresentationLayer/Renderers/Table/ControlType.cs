@@ -49,5 +49,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         LightButton = Button,
         Checkbox = CheckBox, // the copy-trading panel's name (lct)
         NumericTextBox = NumericSpinner, // the option desk's position cells
+        GlyphButton = Button, // 046's backtest results table: a button drawn as its glyph
     }
 }
