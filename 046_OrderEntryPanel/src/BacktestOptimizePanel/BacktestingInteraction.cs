@@ -169,7 +169,7 @@ namespace BacktestOptimizePanel
                     snapshotDataSetting.Value = snapshotData;
 
                 if (settings.GetItemByName("quotesCachePath") is SettingItemString cacheQuotePath)
-                    cacheQuotePath.Value = Path.Combine(folderPath, "quotes_cache.bin");
+                    cacheQuotePath.Value = Path.Combine(folderPath, $"{nameof(MarketReplayUtils.CacheHistorySingleFile)}.bin");
 
                 if (settings.GetItemByName("UserImportantDataFolderPath") is SettingItemString UserImportantDataFolderPath)
                     UserImportantDataFolderPath.Value = backtestResult.folderToSave;

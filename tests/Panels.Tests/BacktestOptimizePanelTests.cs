@@ -1,0 +1,147 @@
+using System.Diagnostics;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Text;
+using BacktestOptimizePanel;
+using ConsoleStartup;
+using SimulationEnvironmentControls.Models;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.PresentationLayer.Plugins;
+
+namespace Panels.Tests;
+
+/// <summary>A strategy of this assembly the backtest panel picks and the backtest console runs: it logs its symbol and period.</summary>
+public class BacktestProbeStrategy : Strategy
+{
+    public BacktestProbeStrategy()
+    {
+        this.Name = "Backtest probe";
+        this.Settings = new List<SettingItem> { new SettingItemSymbol("Symbol"), new SettingItemAccount("Account"), new SettingItemInteger("Period", 5) };
+    }
+
+    protected override void OnRun()
+        => this.Log($"probe run on {(this.Settings.GetItemByName("Symbol")?.Value as Symbol)?.Name} with period {this.Settings.GetItemByName("Period")?.Value}");
+}
+
+[Collection(nameof(SimulationPanelsTests))]
+public class BacktestOptimizePanelTests
+{
+    private static T Field<T>(object o, string name) => (T)o.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(o);
+    private static void WaitFor(Func<bool> condition, string what, int seconds = 60) => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(seconds)), "Timed out waiting for " + what);
+
+    private static BacktestOptimizePanel.BacktestOptimizePanel OpenOnProbe()
+    {
+        Core.Instance.Initialize();
+        return TablePanelHost.Open<BacktestOptimizePanel.BacktestOptimizePanel>("BacktestOptimizePanel", new PluginParameters("StrategyKey", typeof(BacktestProbeStrategy).FullName));
+    }
+
+    private static string ResultsFolder => Path.Combine(Const.SCRIPTS_DATA_PATH, "Backtest results", ScriptKey.Create(typeof(BacktestProbeStrategy)).ToString().EncodeFilePathPart());
+
+    [Fact]
+    public void The_host_opens_the_panel_on_a_strategy_whose_settings_and_results_it_shows()
+    {
+        var panel = OpenOnProbe();
+
+        Assert.Equal(typeof(BacktestProbeStrategy), panel.CurrentStrategyInfo.Type);
+        var settings = Field<StrategySettingsBactestingWrapper>(panel, "strategySettings").Settings;
+        Assert.Equal(5, settings.GetItemByName("Period")?.Value);
+        // the empty-strategy notice is hidden and the panel saves the strategy it shows
+        Assert.Contains(((Headless)(object)panel.Window.Browser).Updates, u => u.Id == "noFoundBlock" && u.Value == "false");
+        Assert.Contains(panel.Settings, s => s.Name == "SelectedStrategy" && ((string)s.Value).Contains(nameof(BacktestProbeStrategy)));
+        panel.Dispose();
+    }
+
+    [Fact]
+    public void Start_without_symbols_is_refused_with_the_environment_error_and_makes_no_result()
+    {
+        var panel = OpenOnProbe();
+        var holder = Field<BacktestResultsHolder>(panel, "backtestResultsHolder");
+        int before = holder.Results.Count();
+        lock (Headless.Messages)
+            Headless.Messages.Clear();
+
+        Headless.Raise(panel.Window.Browser, "start_backtesttext");
+
+        WaitFor(() => { lock (Headless.Messages) return Headless.Messages.Contains("Incorrect environment settings:"); }, "the refusal", 10);
+        Assert.Equal(before, holder.Results.Count());
+        panel.Dispose();
+    }
+
+    [Fact]
+    public void A_debug_backtest_runs_the_strategy_in_the_console_on_the_cached_history_and_its_result_is_saved()
+    {
+        var panel = OpenOnProbe();
+        var source = SimulationSourceVendor.CreateSymbol("BT");
+        var environment = Field<BacktestingEnvironment>(panel, "backtestingEnvironment");
+        var row = environment.AddSymbol();
+        row.Symbol = source;
+        environment.From = SimulationSourceVendor.Start;
+        environment.To = SimulationSourceVendor.Start.AddMinutes(10);
+        using var console = BacktestConsole.Start(out int port);
+        BacktestResult result = null;
+        try
+        {
+            // the host hands a running console to the panel (as the IDE extension does), which shows the debug start
+            panel.ExistedConsoleStartupOptions = new ConsoleStartupOptions { SocketAddress = "127.0.0.1", SocketPort = port };
+            Headless.Raise(panel.Window.Browser, "start_debug_backtesttext");
+
+            var holder = Field<BacktestResultsHolder>(panel, "backtestResultsHolder");
+            result = holder.Results.Last();
+            WaitFor(() => result.State == BacktestingState.Finished, "the run to finish: " + result.State + console.Output);
+            WaitFor(() => result.Logs.Any(l => l.Event == $"probe run on {row.UniqueId} with period 5"), "the strategy's log" + console.Output);
+            Assert.Equal(1f, result.interaction.CurrentProgressValuePercent);
+            foreach (var file in new[] { "metadata.xml", "strategySettings.xml", "backtestingEnvironment.xml", "snapshot.xml", "metrics.xml" })
+                Assert.True(File.Exists(Path.Combine(result.folderToSave, file)), file);
+
+            // a new panel on the strategy lists the saved result, finished
+            var reloaded = new BacktestResultsHolder();
+            reloaded.Laod(panel.CurrentStrategyInfo);
+            Assert.Equal(BacktestingState.Finished, reloaded.Results.Single(r => r.Metadata.Id == result.Metadata.Id).State);
+        }
+        finally
+        {
+            result?.interaction.Stop();
+            panel.Dispose();
+            if (result != null && Directory.Exists(result.folderToSave))
+                Directory.Delete(result.folderToSave, true);
+        }
+    }
+
+    /// <summary>The backtest console (Console.StarterNew of this output folder) as a child process on 127.0.0.1.</summary>
+    private sealed class BacktestConsole : IDisposable
+    {
+        private readonly StringBuilder output = new();
+        private Process process;
+
+        public string Output { get { lock (this.output) return this.output.ToString(); } }
+
+        public static BacktestConsole Start(out int port)
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            var console = new BacktestConsole();
+            var info = new ProcessStartInfo("dotnet") { RedirectStandardOutput = true, RedirectStandardError = true, WorkingDirectory = AppContext.BaseDirectory };
+            foreach (var arg in new[] { Path.Combine(AppContext.BaseDirectory, "Console.StarterNew.dll"), "--address", "127.0.0.1", "--port", port.ToString() })
+                info.ArgumentList.Add(arg);
+            console.process = Process.Start(info)!;
+            console.process.OutputDataReceived += (_, e) => { lock (console.output) console.output.AppendLine(e.Data); };
+            console.process.ErrorDataReceived += (_, e) => { lock (console.output) console.output.AppendLine(e.Data); };
+            console.process.BeginOutputReadLine();
+            console.process.BeginErrorReadLine();
+            WaitFor(() => console.Output.Contains("Waiting for a connection...") || console.process.HasExited, "the console to listen");
+            Assert.False(console.process.HasExited, console.Output);
+            return console;
+        }
+
+        public void Dispose()
+        {
+            if (!this.process.WaitForExit(20000))
+                this.process.Kill(true);
+            this.process.Dispose();
+        }
+    }
+}
