@@ -220,6 +220,8 @@ internal static class SettingValueCodec
                 return new XElement("PairColor", Encode(pair.Color1), Encode(pair.Color2), Encode(pair.Text1), Encode(pair.Text2));
             case IConvertible convertible:
                 return new XElement("Value", new XAttribute("Type", value.GetType().FullName), convertible.ToString(CultureInfo.InvariantCulture));
+            case IXElementSerialization serializable: // a value that saves itself (a Period: 046's backtest environment)
+                return new XElement("Xml", new XAttribute("Type", value.GetType().AssemblyQualifiedName), serializable.ToXElement());
             default:
                 return new XElement("Text", value.ToString());
         }
@@ -251,6 +253,10 @@ internal static class SettingValueCodec
             case "PairColor":
                 var parts = element.Elements().Select(Decode).ToArray();
                 return new PairColor((Color)parts[0], (Color)parts[1], parts[2] as string, parts[3] as string);
+            case "Xml" when Type.GetType((string)element.Attribute("Type")) is { } xmlType:
+                var restored = (IXElementSerialization)Activator.CreateInstance(xmlType, true);
+                restored.FromXElement(element.Elements().FirstOrDefault(), new DeserializationInfo());
+                return restored;
             default:
                 var type = Type.GetType((string)element.Attribute("Type") ?? "System.String") ?? typeof(string);
                 return Convert.ChangeType(element.Value, type, CultureInfo.InvariantCulture);

@@ -37,6 +37,22 @@ public class BacktestOptimizePanelTests
         return TablePanelHost.Open<BacktestOptimizePanel.BacktestOptimizePanel>("BacktestOptimizePanel", new PluginParameters("StrategyKey", typeof(BacktestProbeStrategy).FullName));
     }
 
+    /// <summary>
+    /// As the user fills in a symbol's form: 007's simulation items start with defaults that are not among their
+    /// selectors' choices (fee measurement None, history type Last...), and such a selector can't be read back (the
+    /// panel copies its environment on start). Each unset selector takes its first choice.
+    /// </summary>
+    private static void ChooseEveryUnsetOption(SymbolItem row)
+    {
+        var settings = row.Settings;
+        foreach (var selector in Flatten(settings).OfType<SettingItemSelectorLocalized>().Where(s => s.Value == null && s.Items.Count > 0))
+            selector.Value = selector.Items[0];
+        row.Settings = settings;
+    }
+
+    private static IEnumerable<SettingItem> Flatten(IEnumerable<SettingItem> items)
+        => items.SelectMany(i => i.Value is IList<SettingItem> inner ? new[] { i }.Concat(Flatten(inner)) : new[] { i });
+
     private static string ResultsFolder => Path.Combine(Const.SCRIPTS_DATA_PATH, "Backtest results", ScriptKey.Create(typeof(BacktestProbeStrategy)).ToString().EncodeFilePathPart());
 
     [Fact]
@@ -77,6 +93,7 @@ public class BacktestOptimizePanelTests
         var environment = Field<BacktestingEnvironment>(panel, "backtestingEnvironment");
         var row = environment.AddSymbol();
         row.Symbol = source;
+        ChooseEveryUnsetOption(row);
         environment.From = SimulationSourceVendor.Start;
         environment.To = SimulationSourceVendor.Start.AddMinutes(10);
         using var console = BacktestConsole.Start(out int port);
@@ -90,15 +107,21 @@ public class BacktestOptimizePanelTests
             var holder = Field<BacktestResultsHolder>(panel, "backtestResultsHolder");
             result = holder.Results.Last();
             WaitFor(() => result.State == BacktestingState.Finished, "the run to finish: " + result.State + console.Output);
-            WaitFor(() => result.Logs.Any(l => l.Event == $"probe run on {row.UniqueId} with period 5"), "the strategy's log" + console.Output);
+            WaitFor(() => result.Logs.Any(l => l.Event == $"probe run on {source.Name} with period 5"), "the strategy's log: " + string.Join(" | ", result.Logs.Select(l => l.Event)), 10);
             Assert.Equal(1f, result.interaction.CurrentProgressValuePercent);
             foreach (var file in new[] { "metadata.xml", "strategySettings.xml", "backtestingEnvironment.xml", "snapshot.xml", "metrics.xml" })
                 Assert.True(File.Exists(Path.Combine(result.folderToSave, file)), file);
 
-            // a new panel on the strategy lists the saved result, finished
+            // stopping the finished run (its Stop stays enabled) saves its final state and closes the console's
+            // connection; the strategy's results, reloaded as a new panel reloads them, list it, finished, with its log
+            result.interaction.Stop();
+            Assert.DoesNotContain(Core.Instance.Connections.All, c => c.VendorName == "ConsoleConnectVendor");
             var reloaded = new BacktestResultsHolder();
             reloaded.Laod(panel.CurrentStrategyInfo);
-            Assert.Equal(BacktestingState.Finished, reloaded.Results.Single(r => r.Metadata.Id == result.Metadata.Id).State);
+            var again = reloaded.Results.Single(r => r.Metadata.Id == result.Metadata.Id);
+            Assert.Equal(BacktestingState.Finished, again.State);
+            Assert.Contains(again.Logs, l => l.Event == $"probe run on {source.Name} with period 5");
+            reloaded.Dispose();
         }
         finally
         {
