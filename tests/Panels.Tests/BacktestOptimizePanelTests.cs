@@ -132,6 +132,44 @@ public class BacktestOptimizePanelTests
         }
     }
 
+    [Fact]
+    public void Optimize_starts_a_backtest_per_bruteforce_candidate_with_its_value_in_the_strategy_settings_and_stop_ends_it()
+    {
+        var panel = OpenOnProbe();
+        var browser = panel.Window.Browser;
+        var environment = Field<BacktestingEnvironment>(panel, "backtestingEnvironment");
+        var row = environment.AddSymbol();
+        row.Symbol = SimulationSourceVendor.CreateSymbol("OP");
+        ChooseEveryUnsetOption(row);
+        environment.From = SimulationSourceVendor.Start;
+        environment.To = SimulationSourceVendor.Start.AddMinutes(10);
+        Field<OptimizationValues>(panel, "optimizationValues").Values.Add(new OptimizationValueItem { Key = "Period", Min = 1, Max = 3, Increment = 1 });
+        Field<OptimizationTargetFunction>(panel, "optimizationTargetFunction").TargetItems.Add(new OptimizationTargetItem { Key = "Net P/L", Weight = 1 });
+        var manager = Field<OptimizationManager>(panel, "optimizationManager");
+        var holder = Field<BacktestResultsHolder>(panel, "backtestResultsHolder");
+        BacktestResult[] runs = Array.Empty<BacktestResult>();
+        try
+        {
+            Headless.Raise(browser, "start_optimizationtext");
+
+            // the brute force gives Period 1, 2 and 3, one backtest each (three run at once by default), tagged with
+            // one optimization id. Each run's console would be started by the console client, which here has no
+            // Console.StarterNew.exe to start, so the runs end there and the optimization waits for their results.
+            WaitFor(() => (runs = holder.Results.Where(r => r.Metadata.OptimizationId != null).ToArray()).Length == 3, "three runs");
+            Assert.Equal(new[] { 1, 2, 3 }, runs.Select(r => (int)r.StrategySettings.GetItemByName("Period").Value).Order());
+            Assert.Single(runs.Select(r => r.Metadata.OptimizationId).Distinct());
+            Assert.Equal(OptimizationState.Processing, manager.State);
+        }
+        finally
+        {
+            Headless.Raise(browser, "stop_optimizationtext");
+            WaitFor(() => manager.State == OptimizationState.Ready, "the optimization to stop", 10);
+            panel.Dispose();
+            foreach (var run in runs.Where(r => Directory.Exists(r.folderToSave)))
+                Directory.Delete(run.folderToSave, true);
+        }
+    }
+
     /// <summary>The backtest console (Console.StarterNew of this output folder) as a child process on 127.0.0.1.</summary>
     private sealed class BacktestConsole : IDisposable
     {
