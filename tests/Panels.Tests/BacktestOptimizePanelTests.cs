@@ -7,7 +7,6 @@ using BacktestOptimizePanel;
 using ConsoleStartup;
 using SimulationEnvironmentControls.Models;
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 
 namespace Panels.Tests;
@@ -52,8 +51,6 @@ public class BacktestOptimizePanelTests
 
     private static IEnumerable<SettingItem> Flatten(IEnumerable<SettingItem> items)
         => items.SelectMany(i => i.Value is IList<SettingItem> inner ? new[] { i }.Concat(Flatten(inner)) : new[] { i });
-
-    private static string ResultsFolder => Path.Combine(Const.SCRIPTS_DATA_PATH, "Backtest results", ScriptKey.Create(typeof(BacktestProbeStrategy)).ToString().EncodeFilePathPart());
 
     [Fact]
     public void The_host_opens_the_panel_on_a_strategy_whose_settings_and_results_it_shows()
