@@ -34,6 +34,8 @@ public enum ConnectionDependencyBehavior
     Disable = None, // the copy-trading panel's name (lct)
     DependOn = NonNull, // 046's sessions manager: the listed connections (h/sessions)
     AllCases = NonNull, // risk: the risk panel's name (its assignments' connections, every state change)
+    /// <summary>Depends on the listed connections, any of them (046's backtest panel: its symbols' connections).</summary>
+    OneOrMore = NonNull,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -23,4 +23,6 @@ public enum ConnectionType
     Virtual = 106,
     Backtesting = 107,
     GenericBacktesting = 108,
+    // a connection opening a saved backtest result (046's backtest panel, h/backtest)
+    Backtester = 106,
 }

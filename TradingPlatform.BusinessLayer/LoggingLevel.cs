@@ -26,4 +26,5 @@ public enum LoggingLevel
     Helpers,
     UI, // the chart trading tools' messages to the user (h/chartE)
     Ok, // a step that succeeded (the strategies manager's log shows it in the success colour, h/stratmgr)
+    Medium = Warning, // 046's backtest panel: a result folder it can't read (h/backtest)
 }

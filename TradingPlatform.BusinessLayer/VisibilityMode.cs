@@ -67,4 +67,9 @@ public enum VisibilityMode
     HideChildren = HiddenInGUI,
     // the strategies manager panel's saved layout ratios and templates (h/stratmgr): kept in settings, not shown
     None = HiddenInGUI,
+    // 046's backtest panel (h/backtest): its saved state, kept in settings, not shown; an optimizer's state shown, not
+    // edited; an optimizer's progress counter not shown
+    HideAlways = HiddenInGUI,
+    VisibleDisabled = DisplayOnly,
+    NoDispaly = HiddenInGUI,
 }

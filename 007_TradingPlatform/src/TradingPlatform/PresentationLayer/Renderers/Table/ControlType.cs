@@ -51,5 +51,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         NumericTextBox = NumericSpinner, // the option desk's position cells
         BUTTON = Button, // the trading signals panel's name (046, h/notif)
         TextButton = Button, // a button with a text or a glyph (the strategies manager's row buttons, h/stratmgr)
+        GlyphButton = Button, // 046's backtest results table: a button drawn as its glyph
     }
 }
