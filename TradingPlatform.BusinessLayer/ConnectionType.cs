@@ -24,5 +24,5 @@ public enum ConnectionType
     Backtesting = 107,
     GenericBacktesting = 108,
     // a connection opening a saved backtest result (046's backtest panel, h/backtest)
-    Backtester = 106,
+    Backtester = 109,
 }
