@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer.Settings.Condition;
 /// One side of a condition: a property of the object tested (by name) or a value the user typed. Two operands compare
 /// equal when they are of one kind, with one name and one value.
 /// </summary>
-public abstract class ConditionOperandBase : IComparable<ConditionOperandBase>
+public abstract partial class ConditionOperandBase : IComparable<ConditionOperandBase>
 {
     protected ConditionOperandBase(string name, ConditionOperandBaseType valueType)
     {

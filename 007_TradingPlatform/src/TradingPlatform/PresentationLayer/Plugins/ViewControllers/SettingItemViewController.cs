@@ -123,9 +123,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItemWeekDayListViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_CONDITION // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Condition:
-                        result = new SettingItems.SettingItemConditionViewController(bindedObject, settingItem, parentId);
+                        result = new Condition.SettingItemConditionViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
                     case SettingItemType.Alert:
@@ -224,7 +224,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItemIBKRButtonViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_CONDITION // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Condition2:
                         result = new Condition.SettingItemConditionViewController(bindedObject, settingItem, parentId);
                         break;

@@ -842,6 +842,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
     {
         IF = 0,
         OR = 1,
+        Entry = IF, // the condition group's name for the first (IF) group (h/cond)
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionControllers.Models

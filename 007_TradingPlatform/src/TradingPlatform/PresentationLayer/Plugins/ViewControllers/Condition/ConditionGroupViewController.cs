@@ -5,6 +5,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Settings.Condition;
 
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition;
+using ConditionItem = TradingPlatform.BusinessLayer.Settings.Condition.ConditionItem; // the table filter's ConditionItem (Plugins) would hide the model's row
 
 /// <summary>
 /// Edits one condition set, keeping its row models and row controllers in step and capped at

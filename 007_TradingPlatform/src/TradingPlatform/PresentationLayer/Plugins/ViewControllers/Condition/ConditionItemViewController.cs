@@ -5,9 +5,11 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Settings.Condition;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers.DateTimeViewController;
+using SimulationEnvironmentControls.Models; // SelectItemValueComparison: a selector item's value compared with a value
 
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
 {
+    using ConditionItem = TradingPlatform.BusinessLayer.Settings.Condition.ConditionItem; // the table filter's ConditionItem (Plugins) would hide the model's row
     public sealed partial class ConditionItemViewController : TemplateViewController
     {
         /// <summary>
@@ -363,7 +365,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
                     // The choices come from Operand1's selector items. If Operand1 is not a
                     // selector, the list is empty. The stored choice is matched by Value, and the
                     // first item is used when nothing matches.
-                    _valueCombobox.Items = (((_conditionItem.Operand1 as OperandObjectPropertySelector)?.Items ?? new List<SelectItem>()).Select((o) => new ComboItem(o.Text, o.Value)).ToList());
+                    _valueCombobox.Items = (((_conditionItem.Operand1 as OperandObjectPropertySelector)?.Items ?? new List<SelectItem>()).Select((o) => new ComboItem(o.Text, (IComparable)o.Value)).ToList());
                     _valueCombobox.SelectedItem = _valueCombobox.Items.FirstOrDefault((o) => o.Value.CompareTo((operand as OperandCustomSelector)?.SelectedItem?.Value) == 0) ?? _valueCombobox.Items.FirstOrDefault();
                     break;
 
@@ -435,6 +437,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
                 case ConditionOperandBaseType.Symbol:
                 case ConditionOperandBaseType.Account:
                 case ConditionOperandBaseType.Object:
+                case ConditionOperandBaseType.Selector: // the model's selector property (what this row calls Object)
                     conditionTypeItems.Add(TableConditionType.EqualTo);
                     conditionTypeItems.Add(TableConditionType.NotEqualTo);
                     break;
@@ -483,6 +486,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
                     operand2 = new OperandCustomAccount { Value = (_conditionItem?.Operand2 as OperandCustomAccount)?.Value };
                     break;
                 case ConditionOperandBaseType.Object:
+                case ConditionOperandBaseType.Selector:
                     operand2 = new OperandCustomSelector { SelectedItem = (_conditionItem.Operand2 as OperandCustomSelector)?.SelectedItem };
                     break;
                 default:

@@ -7,6 +7,7 @@ using TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition.Models
 
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
 {
+    using ConditionItem = TradingPlatform.BusinessLayer.Settings.Condition.ConditionItem; // the table filter's ConditionItem (Plugins) would hide the model's row
     /// <summary>
     /// Builds the list of condition groups for one ConditionData, capped at MaxGroupsCount, and
     /// keeps that data's ConditionGroups in step with the groups shown.
