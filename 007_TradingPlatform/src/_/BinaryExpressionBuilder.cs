@@ -88,8 +88,9 @@ internal class BinaryExpressionBuilder(IExpression expression, ExpressionContain
 				Expression.LeftOperand.Settings = leftOperandSettingsGroup.Value as List<SettingItem>;
 
 			// An unparsable condition description is ignored and the current condition stays.
+			ExpressionOperandCondition condition = default;
 			if (data.TryGetValue(g.qf.난낙(), out var conditionSetting) 
-				&& conditionSetting.Value.ToString().TryParseDescription<ExpressionOperandCondition>(out var condition))
+				&& conditionSetting.Value.ToString().TryParseDescription<ExpressionOperandCondition>(ref condition))
 				Expression.Condition = condition;
 
 			if (data.TryGetValue(g.qf.난냕(), out var rightOperandSettings) && rightOperandSettings is SettingItemGroup rightOperandSettingsGroup)

@@ -577,7 +577,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionCo
         {
             // The builder is added before the controller so that the controller wraps a builder
             // already held by the container builder.
-            ExpressionListBuilder expressionList = this.ExpressionContainerBuilder.Add();
+            ExpressionListBuilder expressionList = this.ExpressionContainerBuilder.AddList();
             // A divider is drawn only when earlier lists exist; for example, the second list added
             // gets one and the first does not.
             this.expressionListControllers.Add(this.AddExpressionListController(expressionList, this.expressionListControllers.Count > 0));
@@ -697,7 +697,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionCo
             // never gets one.
             foreach (IExpressionList expressionList in this.ExpressionContainer.ExpressionLists)
             {
-                ExpressionListBuilder expressionListBuilderInstance = this.ExpressionContainerBuilder.Add(expressionList);
+                ExpressionListBuilder expressionListBuilderInstance = this.ExpressionContainerBuilder.WrapList(expressionList);
 
                 // IndexOf finds the first equal entry, so a list that appears twice in the
                 // container gets the divider of its first position.
@@ -733,7 +733,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionCo
             this.expressionListControllers.Remove(sender);
             this.OnUpdateNoDataLabel();
 
-            this.ExpressionContainerBuilder.Remove(sender.ExpressionListBuilder);
+            this.ExpressionContainerBuilder.RemoveList(sender.ExpressionListBuilder);
 
             this.onExpressionListsRemoved?.Invoke(this);
         }
