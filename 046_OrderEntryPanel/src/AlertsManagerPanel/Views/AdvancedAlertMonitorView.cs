@@ -180,7 +180,7 @@ namespace AlertsManagerPanel.Views
             if (arg is not ActionWrapper item)
                 return null;
 
-            var controller = CustomActionTemplateViewController.Create(this.browser, item, columns: null, type: "actions");
+            var controller = CustomActionTemplateViewController.Create(this.browser, item, columns: null, parentId: "actions");
             // Must be set before Initialize so the action-type choices leave out the forbidden
             // types.
             controller.RegisteredActions = Enum.GetValues<CustomActionType>().Except(forbiddenActions).ToArray();
