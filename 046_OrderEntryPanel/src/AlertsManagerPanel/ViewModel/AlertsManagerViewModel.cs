@@ -231,7 +231,8 @@ namespace AlertsManagerPanel.ViewModel
           alertMonitorType = AlertMonitorType.Advanced;
           break;
       }
-      return alertMonitorType != AlertMonitorType.Advanced ? "SimpleAlertScreen" : "AdvancedAlertScreen";
+      // a saved advanced monitor (037) names its type ADVANCED, a new one Advanced (h/cond)
+      return alertMonitorType is not (AlertMonitorType.Advanced or AlertMonitorType.ADVANCED) ? "SimpleAlertScreen" : "AdvancedAlertScreen";
     }
   }
 }

@@ -511,12 +511,12 @@ public class CustomActionTemplateViewController : TemplateViewController
     }
 
     /// <summary>
-    /// Reads the action type from the "actionType" setting as an int and casts it to the enum, so a
+    /// Reads the action type the action's settings store (ActionWrapper.ActionType: its "ActionCode" setting), so a
     /// stored type with no case leads to null.
     /// </summary>
     public static CustomActionTemplateViewController Create(IHtmlBindable bindedObject, ActionWrapper actionWrapper, List<ColumnBaseInformation> columns, string parentId)
     {
-        CustomActionType actionType = (CustomActionType)actionWrapper.Settings.GetValue<int>(ActionTypeSelectId);
+        CustomActionType actionType = actionWrapper.ActionType;
 
         return Create(bindedObject, actionType, actionWrapper.Settings, columns, parentId);
     }

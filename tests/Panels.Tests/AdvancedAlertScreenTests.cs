@@ -1,0 +1,93 @@
+using System.Reflection;
+using AlertsManagerPanel;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Models;
+using TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions;
+using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Misc;
+using TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionControllers;
+using HostAlertsManager = TradingPlatform.PresentationLayer.CustomActions.AlertsManager;
+
+namespace Panels.Tests;
+
+/// <summary>The alerts manager's advanced (expression) editor (h/cond) on 007's expression container editor.</summary>
+public class AdvancedAlertScreenTests
+{
+    private static object Field(object owner, string name, Type type = null)
+        => (type ?? owner.GetType()).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(owner);
+
+    /// <summary>The editors of the screen's condition rows (the container's lists, each list's rows).</summary>
+    private static List<ExpressionTemplateViewController> Rows(AdvancedAlertMonitorScreen screen)
+    {
+        var view = Field(screen, "View", typeof(AlertMonitorScreen));
+        var container = Field(view, "containerViewController");
+        var lists = (System.Collections.IEnumerable)Field(container, "expressionListControllers");
+        return lists.Cast<object>().SelectMany(l => (List<ExpressionTemplateViewController>)Field(l, "controllers")).ToList();
+    }
+
+    /// <summary>A row's setting as its editor writes it back: the changed item (or its group) to the row's builder.</summary>
+    private static void Edit(ExpressionTemplateViewController row, string name, Action<SettingItem> change)
+    {
+        var setting = row.ExpressionBuilder.Settings.Single(s => s.Name == name);
+        change(setting);
+        row.ExpressionBuilder.Settings = [setting];
+    }
+
+    /// <summary>The misc test vendor's symbol with its fair price captioned (the editor lists captioned fields only).</summary>
+    private static void SendSymbol(Vendor vendor, string id, double fairPrice) => NotificationCenterTests.Push(vendor, new MessageSymbol(id)
+    {
+        Name = id, TickSize = 0.01, HistoryType = HistoryType.Last,
+        SymbolAdditionalInfo = [new AdditionalInfoItemBasic { Id = "fairPrice", NameKey = "Fair price", DataType = ComparingType.Double, Value = fairPrice }],
+    });
+
+    [Fact]
+    public void A_condition_built_in_the_advanced_editor_is_saved_as_a_monitor_that_fires_when_it_holds()
+    {
+        var manager = new HostAlertsManager();
+        ManagerScreenTests.SetHostService("Alerts", manager);
+        var connection = MiscTestVendor.Connect("advanced alert");
+        var vendor = (MiscTestVendor)connection.Vendor;
+        SendSymbol(vendor, "ADV", 100);
+        var symbol = connection.BusinessObjects.GetSymbol("ADV");
+        var alerts = new List<string>();
+        void OnAlert(Alert alert) { lock (alerts) alerts.Add(alert.Text); }
+        Core.Instance.OnAlert += OnAlert;
+        try
+        {
+            // an advanced alert on the symbol (its default row: symbol, cross, 0) with a message action, as a clone of a
+            // monitor carries its actions' settings
+            var message = CustomAction.Create(CustomActionType.Message, null).Settings;
+            message.OfType<SettingItemString>().Single().Value = "ADV above 101";
+            var parameters = AlertMonitorFactory.Instance.CreateDefaultAlertMonitorParameters(AlertMonitorType.Advanced, symbol) with { Actions = [new ActionWrapper(message)] };
+            var screen = PanelTests.Open<AdvancedAlertMonitorScreen>("AdvancedAlertScreen", new PluginParameters("PARAMETER", parameters));
+            var row = Assert.Single(Rows(screen));
+            Assert.True(row.IsFirst);
+
+            // the user picks the symbol's fair price, "crosses above" and 101
+            Edit(row, "leftOperandMainSettings", g => ((IList<SettingItem>)g.Value).OfType<SettingItemSelectorLocalized>().Single().Value = "fairPrice");
+            Edit(row, "condition", s => s.Value = ExpressionOperandCondition.CrossAbove.GetDescription());
+            Edit(row, "rightOperandMainSettings", g => ((IList<SettingItem>)g.Value).Single().Value = 101d);
+
+            // save: the manager creates and starts the monitor
+            Headless.Raise(screen.Window.Browser, "savetext");
+            var monitor = Assert.Single(manager);
+            // the manager's edit of it opens this editor again (a saved advanced monitor names its type ADVANCED)
+            Assert.Equal("AdvancedAlertScreen", AlertsManagerPanel.ViewModel.AlertsManagerViewModel.GetScreenName(monitor));
+
+            SendSymbol(vendor, "ADV", 100.5);
+            Assert.Equal(default, monitor.LastFiredAt);
+            SendSymbol(vendor, "ADV", 102);
+            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Contains("ADV above 101"); }, 5000));
+        }
+        finally
+        {
+            Core.Instance.OnAlert -= OnAlert;
+            foreach (var monitor in manager.ToArray())
+                manager.Delete(monitor.UniqueId);
+            connection.Disconnect();
+        }
+    }
+}
