@@ -8,6 +8,7 @@ using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Model
 using TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions;
 using TradingPlatform.PresentationLayer.Plugins.CustomActions.Expressions.Misc;
+using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionControllers;
 using HostAlertsManager = TradingPlatform.PresentationLayer.CustomActions.AlertsManager;
 
@@ -89,5 +90,23 @@ public class AdvancedAlertScreenTests
                 manager.Delete(monitor.UniqueId);
             connection.Disconnect();
         }
+    }
+
+    [Fact]
+    public void The_remove_button_of_the_only_condition_row_empties_the_alerts_condition()
+    {
+        Headless.InstallApplication();
+        var parameters = AlertMonitorFactory.Instance.CreateDefaultAlertMonitorParameters(AlertMonitorType.Advanced) with { Actions = [] };
+        var screen = PanelTests.Open<AdvancedAlertMonitorScreen>("AdvancedAlertScreen", new PluginParameters("PARAMETER", parameters));
+        var row = Assert.Single(Rows(screen));
+
+        // the row's remove icon (an action setting: its editor is the action button)
+        var editors = (List<SettingItemViewController>)Field(row, "ControllersCache", typeof(CustomExpressionItemTemplateViewController));
+        var remove = editors.Single(c => c.SettingItem.Name == "removeAction");
+        Headless.Raise(screen.Window.Browser, remove.ElementId + "text");
+
+        // the row goes, and with it the only list (the editor removes the last bracket)
+        Assert.Empty(Rows(screen));
+        Assert.Empty(parameters.ExpressionContainer.ExpressionLists);
     }
 }

@@ -243,6 +243,13 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     // after the first call has already returned null, so the result here may also
                     // be null.
                     case SettingItemType.Custom:
+                        // An action button (SettingItemAction, of the Custom kind) gets the action editor of
+                        // SettingViewControllers, which nothing else creates (h/cond).
+                        if (customFactory == null && settingItem is SettingItemAction)
+                        {
+                            result = new global::SettingViewControllers.ActionSettingItemViewController(bindedObject, settingItem, parentId);
+                            break;
+                        }
                         if (customFactory == null)
                             throw new System.InvalidOperationException(g.qf.냞냀());
                         result = customFactory(bindedObject, settingItem, parentId);

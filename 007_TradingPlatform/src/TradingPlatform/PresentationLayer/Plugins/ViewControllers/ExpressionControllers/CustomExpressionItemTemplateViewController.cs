@@ -169,9 +169,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionCo
 
         private void SettingValueChangedHandler(SettingItem settingItem, SettingItemGroup parentGroup = null)
         {
-            // Any VisibilityMode other than ALL skips the item and, for a group, all of its
-            // children.
-            if (settingItem.VisibilityMode != VisibilityMode.ALL) return;
+            // An item not shown (neither ALL nor Visible, the core's default for a shown setting) is skipped and, for a
+            // group, all of its children.
+            if (settingItem.VisibilityMode is not (VisibilityMode.ALL or VisibilityMode.Visible)) return;
 
             // Groups are flattened: only leaf items get controllers, each tagged with its nearest
             // enclosing group.
