@@ -123,9 +123,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItemWeekDayListViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_CONDITION // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Condition:
-                        result = new SettingItems.SettingItemConditionViewController(bindedObject, settingItem, parentId);
+                        result = new Condition.SettingItemConditionViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
                     case SettingItemType.Alert:
@@ -224,7 +224,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItemIBKRButtonViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_CONDITION // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Condition2:
                         result = new Condition.SettingItemConditionViewController(bindedObject, settingItem, parentId);
                         break;
@@ -243,6 +243,13 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     // after the first call has already returned null, so the result here may also
                     // be null.
                     case SettingItemType.Custom:
+                        // An action button (SettingItemAction, of the Custom kind) gets the action editor of
+                        // SettingViewControllers, which nothing else creates (h/cond).
+                        if (customFactory == null && settingItem is SettingItemAction)
+                        {
+                            result = new global::SettingViewControllers.ActionSettingItemViewController(bindedObject, settingItem, parentId);
+                            break;
+                        }
                         if (customFactory == null)
                             throw new System.InvalidOperationException(g.qf.냞냀());
                         result = customFactory(bindedObject, settingItem, parentId);
