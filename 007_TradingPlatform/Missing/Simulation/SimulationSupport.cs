@@ -21,9 +21,9 @@ namespace SimulationEnvironmentControls.Models
         public const string TickDataAggregationSource = HistoryAggregationTick.StaticName;
     }
 
-    internal static class SelectItemValueComparison
+    public static class SelectItemValueComparison
     {
-        /// <summary>Compares a selector item's value with a value (0 when they are equal), as the generation-mode selector asks.</summary>
+        /// <summary>Compares a selector item's value with a value (0 when they are equal), as the generation-mode selector, the chart and 046's notification and historical symbol settings ask.</summary>
         public static int CompareTo(this object value, object other)
         {
             if (Equals(value, other))
