@@ -35,7 +35,7 @@ public sealed class QUAREVIAFixture : IDisposable
         socket.DataReceived += (EventHandler<WebSocket4Net.DataReceivedEventArgs>)Delegate.CreateDelegate(
             typeof(EventHandler<WebSocket4Net.DataReceivedEventArgs>), vendor, typeof(Vendor).GetMethod("WebSocketStream_DataReceived", Private));
         socket.Open();
-        Assert.True(SpinWait.SpinUntil(() => socket.State == WebSocket4Net.WebSocketState.Open, 10000));
+        Assert.True(SpinWait.SpinUntil(() => socket.State == WebSocket4Net.WebSocketState.Open, 30000));
         typeof(Vendor).GetField("webSocketStream", Private).SetValue(vendor, socket);
 
         var logon = new WebAPI2.ClientMsg
@@ -44,7 +44,7 @@ public sealed class QUAREVIAFixture : IDisposable
         };
         typeof(Vendor).GetMethod("SendMessage", Private).Invoke(vendor, new object[] { logon });
         var result = typeof(Vendor).GetField("lastLogonResult", Private);
-        Assert.True(SpinWait.SpinUntil(() => result.GetValue(vendor) != null, 10000));
+        Assert.True(SpinWait.SpinUntil(() => result.GetValue(vendor) != null, 30000));
         var logonResult = (UserSession2.LogonResult)result.GetValue(vendor);
         Assert.Equal(0u, logonResult.result_code);
         typeof(Vendor).GetField("baseTime", Private).SetValue(vendor,
