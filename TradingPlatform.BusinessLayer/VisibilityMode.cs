@@ -72,4 +72,5 @@ public enum VisibilityMode
     HideAlways = HiddenInGUI,
     VisibleDisabled = DisplayOnly,
     NoDispaly = HiddenInGUI,
+    OnlyLinear = Visible, // 046's price statistic range: shown (h/tpo)
 }

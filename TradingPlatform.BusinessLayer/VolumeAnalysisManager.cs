@@ -54,8 +54,10 @@ public sealed class VolumeAnalysisManager
                 }).OfType<HistoryItemLast>().OrderBy(t => t.TicksLeft).ToList();
 
                 var accumulator = new VolumeAnalysisAccumulator(this.request, symbol);
+                int done = 0;
                 foreach (var trade in trades)
                 {
+                    this.progress.ReportPercent(done++ * 100 / trades.Count);
                     if (token.IsCancellationRequested)
                         break;
                     if (trade.TimeLeft < this.request.From || trade.TimeLeft > this.request.To || !accumulator.Accepts(trade))
@@ -67,11 +69,15 @@ public sealed class VolumeAnalysisManager
                     lock (this.Result)
                     {
                         HistoricalData.Add(this.Result.Total, trade, side);
+                        if (this.request.FilteredVolume > 0)
+                            this.Result.Total.AddFiltered(trade, side);
                         if (this.request.CalculatePriceLevels)
                         {
                             if (!this.Result.PriceLevels.TryGetValue(price, out level))
                                 this.Result.PriceLevels[price] = level = new VolumeAnalysisItem();
                             HistoricalData.Add(level, trade, side);
+                            if (this.request.FilteredVolume > 0)
+                                level.AddFiltered(trade, side);
                         }
                     }
 

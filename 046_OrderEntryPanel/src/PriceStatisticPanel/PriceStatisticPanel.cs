@@ -16,7 +16,7 @@ using TradingPlatform.PresentationLayer.Renderers;
 using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Renderers.Table;
-using TradingPlatform.PresentationLayer.Plugins.Configuration;
+// (the namespace Plugins.Configuration holds nothing this panel uses)
 
 namespace PriceStatisticPanel
 {
@@ -257,7 +257,7 @@ namespace PriceStatisticPanel
                                     {
                                         [this.CurrentSymbol] = contract
                                     }
-                                });
+                                }, System.Threading.CancellationToken.None);
                             }
                         };
                     }).ToList();

@@ -75,7 +75,7 @@ namespace PriceStatisticPanel
         /// Column indexes must match the order of ColumnsDefinition exactly: inserting, removing or
         /// reordering a column there shifts every later case here.
         /// </summary>
-        public override (object Value, string ValueString) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             // The cast assumes DataObject was set by the two-argument constructor. An item built
             // with the parameterless constructor has no PriceStatisticInfo and no symbol.
@@ -88,7 +88,7 @@ namespace PriceStatisticPanel
             // A null symbol counts as base volume, so nothing is blanked. Only a known symbol
             // whose VolumeType differs from Base hides trade counts, sizes, max-trade and filtered
             // figures.
-            bool notVolumeType = symbol is not null && symbol.VolumeType != VolumeType.Base;
+            bool notVolumeType = symbol is not null && symbol.VolumeType != SymbolVolumeType.Base;
 
             // Cases 4-10 (volume, buy and sell volume, their percents, delta and delta percent)
             // are never blanked. Cases 1-3 and 11-21 are blanked for non-base volume types.

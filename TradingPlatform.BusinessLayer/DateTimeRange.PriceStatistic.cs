@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+// 046's price statistic panel (h/tpo).
+public partial class DateTimeRange
+{
+    /// <summary>Makes this a range of the period back from now, as new DateTimeRange(period) is.</summary>
+    public void SetRange(Period period) => this.SetRange(period, DateTimeRangeType.Backward);
+}
