@@ -7,7 +7,7 @@ namespace TradingPlatform.BusinessLayer
     }
 
     /// <summary>Which levels of the book are asked for: how they are aggregated and how many from the best price (0: all).</summary>
-    public class GetLevel2ItemsParameters
+    public partial class GetLevel2ItemsParameters
     {
         public AggregateMethod AggregateMethod { get; set; }
 
@@ -18,6 +18,7 @@ namespace TradingPlatform.BusinessLayer
     public enum AggregateMethod
     {
         None,
+        ByPriceLVL = None,
     }
 
     public partial class DepthOfMarket

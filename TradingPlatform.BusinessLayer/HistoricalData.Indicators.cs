@@ -10,7 +10,7 @@ public partial class HistoricalData : IDisposable
     private bool isSubscribed;
 
     /// <summary>An item counted from the oldest (Begin) or from the newest (End).</summary>
-    public IHistoryItem this[int index, SeekOriginHistory origin = SeekOriginHistory.End]
+    public virtual IHistoryItem this[int index, SeekOriginHistory origin = SeekOriginHistory.End]
     {
         get
         {
@@ -81,6 +81,7 @@ public partial class HistoricalData : IDisposable
         foreach (var indicator in this.Indicators)
             this.RemoveIndicator(indicator);
         this.UnsubscribeLive();
+        this.StopLive();
     }
 
     /// <summary>Adds an item at the end and updates the indicators for the new bar.</summary>

@@ -12,7 +12,7 @@ public partial class HistoricalData : IEnumerable<IHistoryItem>
     public DateTime FromTime { get; }
     public DateTime ToTime { get; }
 
-    public int Count
+    public virtual int Count
     {
         get
         {

@@ -18,4 +18,5 @@ public enum TickDirection
     Uptick = Up,
     Downtick = Down,
     Steady = None,
+    Undefined = None,
 }

@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
     using TradingPlatform.BusinessLayer.Native;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers.Chart.Extensions;
-    using Renderers.LadderView;
+    using TradingPlatform.PresentationLayer.Renderers.LadderView;
 
     public class DomSurfaceChart : Chart
     {

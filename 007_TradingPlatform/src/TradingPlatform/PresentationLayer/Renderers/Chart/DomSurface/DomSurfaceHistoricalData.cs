@@ -48,7 +48,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
         private Action historyLoaded;
         private Action<int> itemsCutted;
 
-        private 너.너넍 domProcessor;
+        private 너.DomSurfaceHistoryProcessor domProcessor;
         private Interval<DateTime> initialInterval;
         private bool isInitialized;
         private bool isTimerTickProcessing;
@@ -455,7 +455,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
                 isTimerTickProcessing = true;
 
                 bool hasData = HasLevel2Data();
-                domProcessor?.낿();
+                domProcessor?.Refresh();
 
                 // Level2DataInitialized fires only on the first change from no depth to some
                 // depth.
@@ -487,7 +487,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
         protected override IHistoryProcessor CreateHistoryProcessor()
         {
-            domProcessor = new 너.너넍();
+            domProcessor = new 너.DomSurfaceHistoryProcessor();
             domProcessor.Initialize(Parameters.Copy);
             return domProcessor;
         }

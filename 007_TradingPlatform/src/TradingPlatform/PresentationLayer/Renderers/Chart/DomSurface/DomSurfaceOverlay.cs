@@ -4,7 +4,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 
 public class DomSurfaceOverlay : ChartOverlay
 {
-	public DomSurfaceOverlay(TradingPlatform.PresentationLayer.Chart chart, ChartHistoryType historyType) : base(chart, historyType)
+	public DomSurfaceOverlay(Chart chart, ChartHistoryType historyType) : base(chart, historyType)
 	{
 	}
 

@@ -9,7 +9,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 
 public class DomSurfaceOverlaysRenderer : ChartBaseRenderer
 {
-	public override void Draw(Graphics gr, TradingPlatform.PresentationLayer.Chart.ChartWindow window, 
+	public override void Draw(Graphics gr, ChartWindow window, 
 		ChartWindowsContainerBase windowsContainer, object advParams = null)
 	{
 		base.Draw(gr, window, windowsContainer, advParams);
