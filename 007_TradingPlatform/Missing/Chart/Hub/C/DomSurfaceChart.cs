@@ -1,6 +1,7 @@
 // The order-book (DOM surface) chart as the chart centre's commands and panels use it, written from its callers:
-// the repository's own `Renderers/Chart/DomSurface/DomSurfaceChart.cs` stands on another generation of the core's
-// HistoricalData (history processors, overridable Count/indexer/quote handlers) and is left out with its folder.
+// the repository's own `Renderers/Chart/DomSurface/DomSurfaceChart.cs` stands on the folder's renderers, settings and
+// depth renderer, which stand on ~300 absent members of another generation; it is left out with them (the folder's
+// history, DomSurfaceHistoricalData, is in).
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 {
     using System;
