@@ -71,4 +71,38 @@ public class DomSurfaceTests
             connection.Disconnect();
         }
     }
+
+    // A stall of more than 100 ms after the last snapshot adds one gap snapshot (10 ticks later, same prices), not one
+    // per timer tick.
+    [Fact]
+    public void A_stall_adds_one_gap_snapshot()
+    {
+        _ = TestMarket.Connection;
+        var connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "dom surface gap", VendorName = DomSurfaceTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        connection.Connect();
+        try
+        {
+            var vendor = (DomSurfaceTestVendor)connection.Vendor;
+            vendor.SendSymbol("DS2");
+            var cashItem = new DomSurfaceCashItem();
+            cashItem.Reload(new HistoryRequestParameters { Symbol = connection.BusinessObjects.GetSymbol("DS2") });
+            var history = (DomSurfaceHistoricalData)cashItem.historicalData;
+
+            var time = DateTime.UtcNow.AddSeconds(-1);
+            vendor.SendQuote("DS2", 10, 10.5, time);
+            history.OnTimerTick();
+            history.OnTimerTick();
+
+            Assert.Equal(2, history.Count);
+            var gap = (DomSurfaceHistoryItem)history[0];
+            Assert.True(gap.Gap);
+            Assert.Equal(time.Ticks + 10, gap.TicksLeft);
+            Assert.Equal(10.5, gap.Ask);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }

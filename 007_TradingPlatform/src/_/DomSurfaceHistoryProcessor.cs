@@ -60,7 +60,7 @@ class DomSurfaceHistoryProcessor : HistoryProcessor
   // the last one, repeating its bid and ask.
   if (new TimeSpan(Core.Instance.TimeUtils.DateTimeUtcNow.Ticks - lastItem.TicksLeft).TotalMilliseconds > 100)
   {
-   AddItem(lastItem.TicksLeft + 10, lastItem.Bid, lastItem.Ask, 0, 0, AggressorFlag.NotSet, TickDirection.Undefined, false);
+   AddItem(lastItem.TicksLeft + 10, lastItem.Bid, lastItem.Ask, 0, 0, AggressorFlag.NotSet, TickDirection.Undefined, true);
   }
  }
 
