@@ -17,4 +17,5 @@ public enum TradingOperationStatus
     Blocked = NotAllowed,
     Deny = NotAllowed, // the chart's name (h/chartC)
     Forbidden = NotAllowed, // the chart quick order entry's name (h/chartE)
+    DeniedForever = NotAllowed, // the ladder's name: a rule of the connection refuses it (h/ladder)
 }
