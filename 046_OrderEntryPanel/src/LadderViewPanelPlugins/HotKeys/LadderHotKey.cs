@@ -106,9 +106,9 @@ namespace LadderViewPanelPlugins.HotKeys
         }
 
         public static Hotkey CenterDOM() => new LadderHotKey(new HotkeyInformation(
-            nativeKey: NativeKey.Space,
-            nativeModifierKeys: NativeModifierKeys.None,
-            Localization.loc.key("Center DOM"),
+            key: NativeKey.Space,
+            modifiers: NativeModifierKeys.None,
+            loc.key("Center DOM"),
             id: CENTER_DOM)
         { GroupName = GENERAL });
 
@@ -117,15 +117,15 @@ namespace LadderViewPanelPlugins.HotKeys
         /// key.
         /// </summary>
         public static Hotkey ShowHideOE() => new LadderHotKey(new HotkeyInformation(
-            nativeKey: NativeKey.None,
-            nativeModifierKeys: NativeModifierKeys.None,
-            Localization.loc.key("Show/Hide OE"),
+            key: NativeKey.None,
+            modifiers: NativeModifierKeys.None,
+            loc.key("Show/Hide OE"),
             id: SHOW_HIDE_OE)
         { GroupName = GENERAL });
 
         public static Hotkey SetOrderSize() => new LadderHotKey(new HotkeyInformation(NativeKey.Q,
             NativeModifierKeys.Shift,
-            Localization.loc.key("Set Order size"),
+            loc.key("Set Order size"),
             id: SET_ORDER_SIZE)
         { GroupName = GENERAL });
 
@@ -135,31 +135,31 @@ namespace LadderViewPanelPlugins.HotKeys
         /// </summary>
         public static Hotkey OEQtyButtonByIndex(NativeKey nativeKey, int qtyButtonIndex) =>
             new LadderHotKey(new HotkeyInformation(nativeKey,
-                NativeModifierKeys.Shift, $"{Localization.loc.key("OE qty button ")}#{qtyButtonIndex + 1}",
+                NativeModifierKeys.Shift, $"{loc.key("OE qty button ")}#{qtyButtonIndex + 1}",
                 id: OE_QTY_BUTTON + qtyButtonIndex)
             { GroupName = GENERAL }) { Tag = qtyButtonIndex };
 
         public static Hotkey ResetRecentBidAskCumulativeTradeSize() =>
             new LadderHotKey(new HotkeyInformation(
-                nativeKey: NativeKey.None,
-                nativeModifierKeys: NativeModifierKeys.None,
-                Localization.loc.key("Reset Bid/Ask Trade Size"),
+                key: NativeKey.None,
+                modifiers: NativeModifierKeys.None,
+                loc.key("Reset Bid/Ask Trade Size"),
                 id: RESET_BID_ASK_TRADE_SIZE)
             { GroupName = GENERAL });
 
         public static Hotkey ResetLiquidityChanges() =>
             new LadderHotKey(new HotkeyInformation(
-                nativeKey: NativeKey.None,
-                nativeModifierKeys: NativeModifierKeys.None,
-                Localization.loc.key("Reset Liquidity changes"),
+                key: NativeKey.None,
+                modifiers: NativeModifierKeys.None,
+                loc.key("Reset Liquidity changes"),
                 id: RESET_LIQUIDITY_CHANGES)
             { GroupName = GENERAL });
 
         public static Hotkey ResetLiquidityNumberOfChanges() =>
             new LadderHotKey(new HotkeyInformation(
-                nativeKey: NativeKey.None,
-                nativeModifierKeys: NativeModifierKeys.None,
-                Localization.loc.key("Reset Number of changes"),
+                key: NativeKey.None,
+                modifiers: NativeModifierKeys.None,
+                loc.key("Reset Number of changes"),
                 id: RESET_NUMBER_OF_CHANGES)
             { GroupName = GENERAL });
 
@@ -169,37 +169,37 @@ namespace LadderViewPanelPlugins.HotKeys
         /// it is bound to R with no modifier.
         /// </summary>
         public static Hotkey ToggleReduceOnly() => new LadderHotKey(new HotkeyInformation(
-            nativeKey: NativeKey.R,
-            nativeModifierKeys: NativeModifierKeys.None,
-            Localization.loc.key("Toggle Reduce-Only"),
+            key: NativeKey.R,
+            modifiers: NativeModifierKeys.None,
+            loc.key("Toggle Reduce-Only"),
             id: TOGGLE_REDUCE_ONLY)
         { GroupName = TRADING });
 
         public static Hotkey FitAllColumnsWidth() => new LadderHotKey(new HotkeyInformation(
-            nativeKey: NativeKey.None,
-            nativeModifierKeys: NativeModifierKeys.None,
-            Localization.loc.key("Fit all columns width to content"),
+            key: NativeKey.None,
+            modifiers: NativeModifierKeys.None,
+            loc.key("Fit all columns width to content"),
             id: FIT_ALL_COLUMNS_WIDTH_TO_CONTENT)
         { GroupName = GENERAL });
 
         public static Hotkey ToggleTableOnlyView() => new LadderHotKey(new HotkeyInformation(
-            nativeKey: NativeKey.None,
-            nativeModifierKeys: NativeModifierKeys.None,
-            Localization.loc.key("Toggle 'Table only' view"),
+            key: NativeKey.None,
+            modifiers: NativeModifierKeys.None,
+            loc.key("Toggle 'Table only' view"),
             id: TOGGLE_TABLE_ONLY_VIEW)
         { GroupName = GENERAL });
 
         public static Hotkey ResetVolumeAnalysis() => new LadderHotKey(new HotkeyInformation(
-            nativeKey: NativeKey.None,
-            nativeModifierKeys: NativeModifierKeys.None,
-            Localization.loc.key("Reset profile columns"),
+            key: NativeKey.None,
+            modifiers: NativeModifierKeys.None,
+            loc.key("Reset profile columns"),
             id: RESET_VOLUME_ANALYSIS)
         { GroupName = GENERAL });
 
         public static Hotkey RestoreVolumeAnalysis() => new LadderHotKey(new HotkeyInformation(
-            nativeKey: NativeKey.None,
-            nativeModifierKeys: NativeModifierKeys.None,
-            Localization.loc.key("Restore profile columns"),
+            key: NativeKey.None,
+            modifiers: NativeModifierKeys.None,
+            loc.key("Restore profile columns"),
             id: RESTORE_VOLUME_ANALYSIS)
         { GroupName = GENERAL });
     }
