@@ -26,10 +26,10 @@ namespace PriceActionPlugin
             new TableColumnDefinition("Timeframe".key(),TableComparingType.Text),
             new TableColumnDefinition("Pattern type".key(),TableComparingType.Text),
             new TableColumnDefinition("Date/time".key(),TableComparingType.DateTime),
-            new TableColumnDefinition("Control points".key(),TableComparingType.Numerical),
+            new TableColumnDefinition("Control points".key(),TableComparingType.Numeric),
             new TableColumnDefinition("Action type".key(),TableComparingType.Text),
-            new TableColumnDefinition("Pattern length".key(),TableComparingType.Numerical),
-            new TableColumnDefinition("Age".key(),TableComparingType.Numerical),
+            new TableColumnDefinition("Pattern length".key(),TableComparingType.Numeric),
+            new TableColumnDefinition("Age".key(),TableComparingType.Numeric),
             new TableColumnDefinition("Probability".key(),TableComparingType.Text), 
         };
 
@@ -42,7 +42,7 @@ namespace PriceActionPlugin
             DataObject = patternResult;
         }
 
-        public override (object obj, string formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string formattedText = null;
             object obj = null;

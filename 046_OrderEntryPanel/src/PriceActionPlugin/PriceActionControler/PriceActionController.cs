@@ -11,6 +11,7 @@ using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
+using TradingPlatform.PresentationLayer.Renderers;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 
 namespace PriceActionPlugin.PriceActionControler
@@ -419,7 +420,7 @@ namespace PriceActionPlugin.PriceActionControler
 		{
 			// A left double-click opens the chart only when something is selected, because
 			// OpenChart takes the first selected item.
-			if (e.Clicks >= 2 && table.SelectedItems.Any() && e.Button == MouseButtons.Left)
+			if (e.Clicks >= 2 && table.SelectedItems.Any() && e.Button == NativeMouseButtons.Left)
 			{
 				OpenChart();
 			}

@@ -238,8 +238,8 @@ namespace PriceActionPlugin.Patterns.PricePivotPattern
             atr.Settings = atrIndicator.Settings;
             historicalData.AddIndicator(atr);
 
-            // Reads the ATR at the first bar from the start of the history.
-            return atr.GetValue(0, 0, SeekOriginHistory.Begin);
+            // Reads the ATR at the newest bar of the history (its oldest bars have no full ATR period: NaN).
+            return atr.GetValue(0);
         }
 
         private Period MakePeriodNoLessThanPazPeriod(Period period)
