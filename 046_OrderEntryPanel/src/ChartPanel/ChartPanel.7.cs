@@ -34,7 +34,6 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.EventArgs;
 using TradingPlatform.PresentationLayer.Renderers.Chart.TradingTools;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingPlatform.PresentationLayer.Renderers.Toolbar;
-using Series = TradingPlatform.PresentationLayer.Renderers.Chart.DataSeries.Series;
 using TradingPlatform.PresentationLayer.Renderers.Helpers.DrawBands;
 using TradingPlatform.PresentationLayer.Elements.Controls;
 

@@ -17,6 +17,6 @@ namespace ChartPanel.PowerTrades
 
         public IFormattedValueProvider FormattedValueProvider { get; internal set; }
 
-        public TimeZone TimeZone { get; internal set; }
+        public TradingPlatform.BusinessLayer.TimeZone TimeZone { get; internal set; }
     }
 }

@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 using TradingPlatform.PresentationLayer.Renderers.Table;
-using DoubleEx = TradingPlatform.BusinessLayer.DoubleExtensions;
+using DoubleEx = TradingPlatform.BusinessLayer.Utils.DoubleExtensions;
 
 namespace ChartPanel.PowerTrades
 {
@@ -94,7 +94,7 @@ namespace ChartPanel.PowerTrades
         /// <param name="RequireFormattedValue"></param>
         /// <param name="showUnit"></param>
         /// <returns></returns>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex,
+        public override (object value, string formatted) GetCellValue(int columnIndex,
             bool RequireFormattedValue = true, bool showUnit = true)
         {
             object value = null;

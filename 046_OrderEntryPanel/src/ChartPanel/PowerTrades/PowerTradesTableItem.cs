@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades;
 using TradingPlatform.PresentationLayer.Renderers.Table;
-using DoubleEx = TradingPlatform.BusinessLayer.DoubleExtensions;
+using DoubleEx = TradingPlatform.BusinessLayer.Utils.DoubleExtensions;
 
 namespace ChartPanel.PowerTrades
 {
@@ -97,7 +97,7 @@ namespace ChartPanel.PowerTrades
         /// <param name="RequireFormattedValue"></param>
         /// <param name="showUnit"></param>
         /// <returns></returns>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex,
+        public override (object value, string formatted) GetCellValue(int columnIndex,
             bool RequireFormattedValue = true, bool showUnit = true)
         {
             // Both stay null when a column has nothing to show, so the cell is empty rather than

@@ -1,6 +1,6 @@
 namespace ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen
 {
-    using ChartPanel.AdditionalScreens.MarketProfileQuickSettingsScreen;
+    using global::ChartPanel.AdditionalScreens.MarketProfileQuickSettingsScreen;
     using System;
     using System.Collections.Generic;
     using System.Drawing;
