@@ -223,7 +223,7 @@ public partial class ChartPanel : Plugin, IGetOrderParameters, IIndicatorSupport
                         // Sends the negation of the value read just above, so each press flips
                         // out-of-session history; the cast to object boxes the bool? the command
                         // expects.
-                        chartPanel.chart?.Controller?.ExecuteCommand((IMvcCommand<ModelDataType>)new ChartMvcCommand(ModelDataType.ShowAllSessions), (object)(!showAllSessions));
+                        chartPanel.chart?.Controller?.ExecuteCommand((IMvcCommand<ModelDataType>)new ChartMvcCommand(ModelDataType.ShowAllSession), (object)(!showAllSessions));
                     }
                 }
             }

@@ -305,7 +305,7 @@ namespace ChartPanel
                         this.PublishLinking(scope, chart.Model.Range);
                     }
                     break;
-                case ModelDataType.Timezone:
+                case ModelDataType.TimeZone:
                     UpdatePowerTradesTimeZone();
                     CheckTimeZone();
                     break;

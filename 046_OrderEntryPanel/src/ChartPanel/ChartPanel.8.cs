@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking;
@@ -41,7 +42,7 @@ namespace ChartPanel
             // The cursor Y is converted to a chart price and rounded to the tick size, so both
             // menu items quote a price the symbol can accept.
             double price = CurrentSymbol.RoundPriceToTickSize(this.chart.MainWindow.PointsConverter.GetDataY(chart.CursorPosition.Y));
-            List<OrderType> alowedOrderTypes = CurrentSymbol?.GetAlowedOrderTypes(OrderTypeUsage.ManualOrder);
+            List<OrderType> alowedOrderTypes = CurrentSymbol?.GetAlowedOrderTypes(OrderTypeUsage.Order);
             // Both order behaviours must be allowed for manual orders, otherwise no trading items
             // are offered at all.
             bool hasLimitOrder = alowedOrderTypes.Exists(ot => ot.Behavior == OrderTypeBehavior.Limit);
@@ -60,7 +61,7 @@ namespace ChartPanel
 
             if (hasLimitOrder)
             {
-                OrderType orderType = orderTypes?.FirstOrDefault(o => o.Behavior == OrderTypeBehavior.Limit && (o.Usage & OrderTypeUsage.ManualOrder) == OrderTypeUsage.ManualOrder);
+                OrderType orderType = orderTypes?.FirstOrDefault(o => o.Behavior == OrderTypeBehavior.Limit && (o.Usage & OrderTypeUsage.Order) == OrderTypeUsage.Order);
 
                 PlaceOrderRequestParameters orderRequestParameters = CurrentPlaceOrderParameters(orderType);
                 // A null order type means no matching type was found on the connection, and the
@@ -95,7 +96,7 @@ namespace ChartPanel
             }
             if (hasStopOrder)
             {
-                OrderType orderType = orderTypes?.FirstOrDefault(o => o.Behavior == OrderTypeBehavior.Stop && (o.Usage & OrderTypeUsage.ManualOrder) == OrderTypeUsage.ManualOrder);
+                OrderType orderType = orderTypes?.FirstOrDefault(o => o.Behavior == OrderTypeBehavior.Stop && (o.Usage & OrderTypeUsage.Order) == OrderTypeUsage.Order);
 
                 PlaceOrderRequestParameters orderRequestParameters = CurrentPlaceOrderParameters(orderType);
                 if (orderRequestParameters.OrderType != null)
@@ -134,7 +135,7 @@ namespace ChartPanel
         /// </summary>
         private bool CheckCanTrade()
         {
-            if (Core.Instance.TradingStatus == TradingStatus.On && CurrentSymbol != null)
+            if (Core.Instance.TradingStatus == TradingStatus.Allowed && CurrentSymbol != null)
             {
                 if (Core.Instance.Connections.All.Any(c => c.State == ConnectionState.Connected))
                 {
@@ -215,8 +216,8 @@ namespace ChartPanel
                 Marker = ID + "_va",
                 Owner = this,
                 Parameters = new PluginParameters("ICUSTOMIZABLE", chart.VolumeAnalysisRenderersSet)
-                .Add(PluginParametersNames.TITLE, loc._("Volume Analysis settings"))
-                .Add(PluginParametersNames.PARAMETER, group)
+                .Add(PluginParameters.TITLE, loc._("Volume Analysis settings"))
+                .Add(PluginParameters.PARAMETER, group)
             });
         }
 
@@ -288,7 +289,7 @@ namespace ChartPanel
                     CreatePluginInitialInfo = initialInfo,
                     CommandCallback = EmbedTimeSales,
                     Parameters = new PluginParameters()
-                    .Add(PluginParametersNames.PARAMETER, chart)
+                    .Add(PluginParameters.PARAMETER, chart)
                     .Add("FormattedValueProvider", chart.FormattedValueProvider)
                 });
             }
@@ -492,7 +493,7 @@ namespace ChartPanel
                     CreatePluginInitialInfo = initialInfo,
                     CommandCallback = EmbedPowerTrades,
                     Parameters = new PluginParameters()
-                        .Add(PluginParametersNames.PARAMETER, chart)
+                        .Add(PluginParameters.PARAMETER, chart)
                 });
             }
         }

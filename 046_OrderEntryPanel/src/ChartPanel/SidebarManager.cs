@@ -4,10 +4,11 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.PresentationLayer;
 using TradingPlatform.PresentationLayer.Plugins;
-using static TradingPlatform.PresentationLayer.Plugins.Resources;
+
 using TradingPlatform.PresentationLayer.Renderers;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands;
@@ -84,26 +85,26 @@ namespace ChartPanel
 
             toolBarRenderer.AddItem(undoButton = InitalizeButton("\uE988", OnUndoClick));
             undoButton.Enabled = false;
-            undoButton.GlyphFont = Fonts.IconsFont10;
+            undoButton.GlyphFont = Resources.Fonts.IconsFont10;
             undoButton.HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right;
 
             toolBarRenderer.AddItem(redoButton = InitalizeButton("\uE989", OnRedoClick));
             redoButton.Enabled = false;
-            redoButton.GlyphFont = Fonts.IconsFont10;
+            redoButton.GlyphFont = Resources.Fonts.IconsFont10;
             redoButton.HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right;
 
             toolBarRenderer.AddItem(new ToolBarRendererSeparatorItem { HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right, Size = WIDTH, Padding = BUTTONS_PADDING });
 
             toolBarRenderer.AddItem(changeVisibilityObjectsButton = InitalizeButton("\uE964", OnChangeVisibilityObjectsButton_Click));
             changeVisibilityObjectsButton.Enabled = true;
-            changeVisibilityObjectsButton.GlyphFont = Fonts.IconsFont10;
+            changeVisibilityObjectsButton.GlyphFont = Resources.Fonts.IconsFont10;
             changeVisibilityObjectsButton.HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right;
 
             toolBarRenderer.AddItem(new ToolBarRendererSeparatorItem { HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right, Size = WIDTH, Padding = BUTTONS_PADDING });
 
             toolBarRenderer.AddItem(removeObjectsButton = InitalizeButton(FAVORITE_DRAWINGS_GLYPH, OnRemoveObjectsButton_Click));
             removeObjectsButton.Enabled = false;
-            removeObjectsButton.GlyphFont = Fonts.IconsFont10;
+            removeObjectsButton.GlyphFont = Resources.Fonts.IconsFont10;
             removeObjectsButton.HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right;
 
             toolBarRenderer.AddItem(new ToolBarRendererSeparatorItem { HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Right, Size = WIDTH, Padding = BUTTONS_PADDING });
@@ -497,7 +498,7 @@ namespace ChartPanel
             // square size and 5 px padding. Callers override the font where needed.
             var button = new ToolBarRendererButtonItem
             {
-                GlyphFont = Fonts.ChartIconsFont12,
+                GlyphFont = Resources.Fonts.ChartIconsFont12,
                 Glyph = Glyph,
                 Mode = ToolBarRendererImageButtonItemMode.CheckButton,
                 Width = BUTTONS_SIZE,

@@ -279,7 +279,7 @@ namespace ChartPanel.Export
                             if (string.IsNullOrEmpty(str))
                                 Application.Instance.Notifications.ShowNotification("Export to file", "COMPLETE", "ok", NativeWindowDefaultPositionType.BottomRight);
                             else
-                                Core.Instance.PushDealTicket("Failed to export file", str, DealTicketType.Error);
+                                Core.Instance.PushDealTicket("Failed to export file", str, DealTicketType.Refuse);
                         },
                     });
                 }

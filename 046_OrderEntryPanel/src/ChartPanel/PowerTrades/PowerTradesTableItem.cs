@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades;
 using TradingPlatform.PresentationLayer.Renderers.Table;
@@ -17,7 +18,7 @@ namespace ChartPanel.PowerTrades
         /// </summary>
         private static List<TableColumnDefinition> columnsDefinition = new()
         {
-            new TableColumnDefinition(loc.key("Name"), TableComparingType.AlphaNumeric, 70, true, false)
+            new TableColumnDefinition(loc.key("Name"), TableComparingType.String, 70, true, false)
             {
                 Visible = true,
                 AllowGrouping = false,

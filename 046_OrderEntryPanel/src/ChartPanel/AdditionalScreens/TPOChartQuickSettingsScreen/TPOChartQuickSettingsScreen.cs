@@ -984,7 +984,7 @@ namespace ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen
                 new ComboItem("Single Color".Localize(), TPOChartColoringMode.SingleColor),
                 new ComboItem("Up/Down Profile".Localize(), TPOChartColoringMode.UpDownProfile),
                 new ComboItem("Up/Down Bars".Localize(), TPOChartColoringMode.UpDownBars),
-                new ComboItem("Heatmap".Localize(), TPOChartColoringMode.Heatmap),
+                new ComboItem("Heatmap".Localize(), TPOChartColoringMode.HeatMap),
                 new ComboItem("Delta Profile".Localize(), TPOChartColoringMode.DeltaProfile),
                 new ComboItem("Delta Price".Localize(), TPOChartColoringMode.DeltaPrice),
                 new ComboItem("Delta Bars".Localize(), TPOChartColoringMode.DeltaBars),
@@ -1005,7 +1005,7 @@ namespace ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen
                 new ComboItem("None".Localize(), TPOChartPOCType.None),
                 new ComboItem("Final".Localize(), TPOChartPOCType.Final),
                 new ComboItem("Migrating".Localize(), TPOChartPOCType.Migrating),
-                new ComboItem("Final & Migrating".Localize(), TPOChartPOCType.Both),
+                new ComboItem("Final & Migrating".Localize(), TPOChartPOCType.FinalMigrating),
             };
         }
 

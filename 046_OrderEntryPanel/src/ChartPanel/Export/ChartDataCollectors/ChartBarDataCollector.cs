@@ -80,7 +80,7 @@ namespace ChartPanel.Export.ChartDataCollectors
                     ColumnValueType = ColumnValueType.Price,
                     Header = "Ticks(from bar)",
                     Visible = true,
-                    Tag = PriceType.TicksCount,
+                    Tag = PriceType.Ticks,
                     FormattedVisualName = "Ticks"
                 },
                 new AdvanceExporterColumn

@@ -49,7 +49,7 @@ namespace ChartPanel.Export.ChartDataCollectors
                 AllExportColumns.Add(new AdvanceExporterColumn
                 {
                     ColumnValueType = ColumnValueType.Decimal,
-                    Header = indicator.VisualName + "_" + indicator.LinesSeries[i].Name,
+                    Header = indicator.ShortName + "_" + indicator.LinesSeries[i].Name,
                     Visible = true,
                     IsHidden = true,
                     FormattedVisualName = indicator.LinesSeries[i].Name ?? "",

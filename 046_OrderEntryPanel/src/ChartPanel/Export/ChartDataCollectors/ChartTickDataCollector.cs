@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Linq;
 
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Exporting;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 

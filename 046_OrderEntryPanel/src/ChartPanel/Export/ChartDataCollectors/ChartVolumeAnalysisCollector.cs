@@ -75,11 +75,11 @@ namespace ChartPanel.Export.ChartDataCollectors
                     IHistoryItem prevHistoryItem = index - 1 >= 0 ? chart.MainCashItemSeries.CashItem[index - 1] : null;
                     VolumeAnalysisData vHi = chart.MainCashItemSeries.CashItem[index].VolumeAnalysisData;
                     VolumeAnalysisData prevVHi = index - 1 >= 0 ? chart.MainCashItemSeries.CashItem[index - 1].VolumeAnalysisData : null;
-                    var GetValueResult = ChartBarStatisticRenderer.GetValue(statisticField, historyItem, prevHistoryItem, vHi, prevVHi, chart.Model.Symbol, ref regions);
+                    var GetValueResult = ChartBarStatisticRenderer.GetValue(statisticField, historyItem, prevHistoryItem, vHi, prevVHi, chart.Model.Symbol, out regions);
                     // DeltaMapPrice keeps its text value; other fields are turned into decimal,
                     // with the text still used for display.
-                    cell.Value = statisticField == BarStatisticField.DeltaMapPrice ? GetValueResult.stringValue : GetDecimalOrDefault(GetValueResult.value);
-                    cell.FormattedValue = GetValueResult.stringValue;
+                    cell.Value = statisticField == BarStatisticField.DeltaMapPrice ? GetValueResult.StringValue : GetDecimalOrDefault(GetValueResult.Value);
+                    cell.FormattedValue = GetValueResult.StringValue;
                 }
 
                 cells.Add(cell);
