@@ -507,7 +507,7 @@ public partial class ChartPanel : Plugin, IGetOrderParameters,
                 // Only drawings of type alert or range_alert are selected. ToArray takes a
                 // snapshot before the removal command runs, and an empty array is still passed
                 // when there are no alerts.
-                ToolView[] objects = chartPanel.chart.ToolsRenderer.AllTools.Where((ToolView d) => d.dataCacheTool.Type == DrawingType.alert || d.dataCacheTool.Type == DrawingType.range_alert).ToArray();
+                ToolView[] objects = chartPanel.chart.ToolsRenderer.AllTools.Where((ToolView d) => d.dataCacheTool.Type == DrawingType.AlertHorizontal || d.dataCacheTool.Type == DrawingType.AlertVertical).ToArray();
                 chartPanel.chart.CommandProcessor.ExecuteCommand(new RemoveMultipleDrawingsChartCommand(chartPanel.chart, objects));
             }
         }

@@ -84,7 +84,7 @@ namespace ChartPanel
 
                 // Zoom is applied at once without animation, so repeated key presses take effect
                 // step by step without waiting for an animation.
-                chartPanel.chart.CommandProcessor.ExecuteCommand(new ZoomInChartCommand(chartPanel.chart, animated: false, onlyAnimateZoom: false));
+                chartPanel.chart.CommandProcessor.ExecuteCommand(new ZoomInChartCommand(chartPanel.chart, false, false));
             }
         }
 
@@ -96,7 +96,7 @@ namespace ChartPanel
                 if (!(sender is ChartPanel chartPanel)) return;
 
                 // Same as zoom in: no animation, so holding the key zooms out step by step.
-                chartPanel.chart.CommandProcessor.ExecuteCommand(new ZoomOutChartCommand(chartPanel.chart, animated: false, onlyAnimateZoom: false));
+                chartPanel.chart.CommandProcessor.ExecuteCommand(new ZoomOutChartCommand(chartPanel.chart, false, false));
             }
         }
 

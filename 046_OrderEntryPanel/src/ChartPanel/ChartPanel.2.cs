@@ -90,7 +90,7 @@ namespace ChartPanel
                 // The separate power-trades panel is shown only when power trades are visible and
                 // their view mode is not OnChart. In OnChart mode the areas are drawn on the chart
                 // itself, so the panel stays hidden even when state is true.
-                this.PowerTradesPanelVisible = state && this.chart.PowerTradesSettingsManager.ViewMode != PowerTradesViewMode.OnChart;
+                this.PowerTradesPanelVisible = state && this.chart.PowerTradesSettingsManager.ViewMode != PowerTradesViewMode.None;
                 if (needClearTable)
                 {
                     // An index of -1 is passed here, while the OnClearAll handler receives an

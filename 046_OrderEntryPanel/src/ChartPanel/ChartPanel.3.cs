@@ -128,7 +128,7 @@ namespace ChartPanel
                                     {
                                         System.Threading.Thread.Sleep(500);
 
-                                        var ind = chart.AddIndicator(indicatorInfo, isNotify: true);
+                                        var ind = chart.AddIndicator(indicatorInfo);
 
                                         // Enable DebugMode
                                         var field = typeof(Indicator).GetField("debugMode",
@@ -181,7 +181,7 @@ namespace ChartPanel
                 {
                     foreach (var indicator in indicators)
                     {
-                        chart.AddIndicator(indicator.Key, false, indicator.Value, isNotify: true);
+                        chart.AddIndicator(indicator.Key, false, indicator.Value);
                     }
                 }
 
@@ -525,7 +525,7 @@ namespace ChartPanel
                     bottom: verticalOffsetBottom + this.NonClientMargin.Bottom);
             }
 
-            this.VolumeAnalisisBar?.OnLayoutUpdated(this.NonClientMargin, chartVerticalSplittersCount: 5);
+            this.VolumeAnalisisBar?.OnLayoutUpdated(this.NonClientMargin, columnSpan: 5);
         }
     }
 }

@@ -244,7 +244,7 @@ namespace ChartPanel
                // The button is enabled only when trading is allowed, a symbol is selected, and
                // that symbol allows at least one market or limit order type; a null order type
                // list from a missing symbol also leaves it disabled.
-               mouseTradingButtonViewController.Enabled = canTrade && CurrentSymbol != null && orderTypes != null && orderTypes.Exists(ot => ot.Behavior == OrderTypeBehavior.Market || ot.Behavior == OrderTypeBehavior.Limit);
+               mouseTradingButtonViewController.Enabled = canTrade && CurrentSymbol != null && orderTypes != null && orderTypes.Any(ot => ot.Behavior == OrderTypeBehavior.Market || ot.Behavior == OrderTypeBehavior.Limit);
                // Keyboard trading follows the mouse trading button's enabled state, so it is
                // computed after that state is set and never enabled on its own.
                enabledKeyBoardTradingButtonItem.Enabled = mouseTradingButtonViewController.Enabled;

@@ -42,7 +42,7 @@ namespace ChartPanel
             // The cursor Y is converted to a chart price and rounded to the tick size, so both
             // menu items quote a price the symbol can accept.
             double price = CurrentSymbol.RoundPriceToTickSize(this.chart.MainWindow.PointsConverter.GetDataY(chart.CursorPosition.Y));
-            List<OrderType> alowedOrderTypes = CurrentSymbol?.GetAlowedOrderTypes(OrderTypeUsage.Order);
+            List<OrderType> alowedOrderTypes = CurrentSymbol?.GetAlowedOrderTypes(OrderTypeUsage.Order)?.ToList();
             // Both order behaviours must be allowed for manual orders, otherwise no trading items
             // are offered at all.
             bool hasLimitOrder = alowedOrderTypes.Exists(ot => ot.Behavior == OrderTypeBehavior.Limit);
@@ -139,7 +139,7 @@ namespace ChartPanel
             {
                 if (Core.Instance.Connections.All.Any(c => c.State == ConnectionState.Connected))
                 {
-                    return TradingOperations.IsAllowed(TradingOperation.NewOrderSend, new TradingOperationParameters() { Symbol = CurrentSymbol, Account = CurrentAccount }).Status == TradingOperationStatus.Allowed;
+                    return TradingOperations.IsAllowed(TradingOperation.PlaceOrder, new TradingOperationParameters() { Symbol = CurrentSymbol, Account = CurrentAccount }).Status == TradingOperationStatus.Allowed;
                 }
             }
             return false;
@@ -618,7 +618,7 @@ namespace ChartPanel
                 return;
             }
             // The first check only records the current zone, so it never counts as a change.
-            if (previousTimeZone.IsEmpty)
+            if (previousTimeZone == null)
             {
                 previousTimeZone = chart.Model.CurrentTimeZone;
             }

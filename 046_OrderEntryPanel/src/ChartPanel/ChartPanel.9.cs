@@ -340,7 +340,7 @@ namespace ChartPanel
 						// Worked example: with a tick size of 0.25, an old close of 4000.00 and a
 						// new close of 4010.00 give 40 ticks between the two, and every point of
 						// the tool is shifted by that count.
-						adjustment = symbol.CalculateTicks(prevPrice, price);
+						adjustment = (int)symbol.CalculateTicks(prevPrice, price);
 					}
 
 					// A zero shift would leave every price as it is, so the loop over the points
@@ -431,7 +431,7 @@ namespace ChartPanel
 							chart.Model.Range == range)
 							return true;
 
-						this.chart.Controller.ExecuteCommand(new ChartMvcCommand(), range);
+						this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Range), range);
 						this.chart.CallOnRangeChanged();
 
 						break;
