@@ -200,7 +200,7 @@ namespace ChartPanel
         {
             try
             {
-                TradingAction action = Core.Instance.RulesManager.IsAllowed("Allow export", CurrentSymbol);
+                RuleCheckResult action = Core.Instance.RulesManager.IsAllowed("Allow export", CurrentSymbol);
                 if (action.Status != TradingOperationStatus.OK)
                 {
                     Application.Instance.Notifications.ShowError("Data from current connection can not be exported");
