@@ -128,7 +128,7 @@ namespace ChartPanel
                                     {
                                         System.Threading.Thread.Sleep(500);
 
-                                        var ind = chart.AddIndicator(indicatorInfo, isNotify: true);
+                                        var ind = chart.AddIndicator(indicatorInfo);
 
                                         // Enable DebugMode
                                         var field = typeof(Indicator).GetField("debugMode",
@@ -181,7 +181,7 @@ namespace ChartPanel
                 {
                     foreach (var indicator in indicators)
                     {
-                        chart.AddIndicator(indicator.Key, false, indicator.Value, isNotify: true);
+                        chart.AddIndicator(indicator.Key, false, indicator.Value);
                     }
                 }
 
@@ -200,7 +200,7 @@ namespace ChartPanel
         {
             try
             {
-                TradingAction action = Core.Instance.RulesManager.IsAllowed("Allow export", CurrentSymbol);
+                RuleCheckResult action = Core.Instance.RulesManager.IsAllowed("Allow export", CurrentSymbol);
                 if (action.Status != TradingOperationStatus.OK)
                 {
                     Application.Instance.Notifications.ShowError("Data from current connection can not be exported");
@@ -305,7 +305,7 @@ namespace ChartPanel
                         this.PublishLinking(scope, chart.Model.Range);
                     }
                     break;
-                case ModelDataType.Timezone:
+                case ModelDataType.TimeZone:
                     UpdatePowerTradesTimeZone();
                     CheckTimeZone();
                     break;
@@ -525,7 +525,7 @@ namespace ChartPanel
                     bottom: verticalOffsetBottom + this.NonClientMargin.Bottom);
             }
 
-            this.VolumeAnalisisBar?.OnLayoutUpdated(this.NonClientMargin, chartVerticalSplittersCount: 5);
+            this.VolumeAnalisisBar?.OnLayoutUpdated(this.NonClientMargin, columnSpan: 5);
         }
     }
 }

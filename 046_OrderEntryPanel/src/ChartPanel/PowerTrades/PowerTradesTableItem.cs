@@ -1,9 +1,10 @@
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades;
 using TradingPlatform.PresentationLayer.Renderers.Table;
-using DoubleEx = TradingPlatform.BusinessLayer.DoubleExtensions;
+using DoubleEx = TradingPlatform.BusinessLayer.Utils.DoubleExtensions;
 
 namespace ChartPanel.PowerTrades
 {
@@ -17,7 +18,7 @@ namespace ChartPanel.PowerTrades
         /// </summary>
         private static List<TableColumnDefinition> columnsDefinition = new()
         {
-            new TableColumnDefinition(loc.key("Name"), TableComparingType.AlphaNumeric, 70, true, false)
+            new TableColumnDefinition(loc.key("Name"), TableComparingType.String, 70, true, false)
             {
                 Visible = true,
                 AllowGrouping = false,
@@ -97,7 +98,7 @@ namespace ChartPanel.PowerTrades
         /// <param name="RequireFormattedValue"></param>
         /// <param name="showUnit"></param>
         /// <returns></returns>
-        public override (object value, string formattedValue) GetCellValue(int columnIndex,
+        public override (object value, string formatted) GetCellValue(int columnIndex,
             bool RequireFormattedValue = true, bool showUnit = true)
         {
             // Both stay null when a column has nothing to show, so the cell is empty rather than
