@@ -1018,7 +1018,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Level1Bar
         {
             switch (type)
             {
-                case Level1BarItemType.Default:
+                case Level1BarItemType.Numerical:
                     return new ToolbarRendererLevel1Item();
                 case Level1BarItemType.DateTime:
                     return new ToolbarRendererLevel1DateItem();
