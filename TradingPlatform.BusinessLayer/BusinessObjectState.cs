@@ -27,4 +27,5 @@ public enum BusinessObjectState
     // never offered as the strategy's symbol (nothing here hides one)
     Fair = Real,
     Hidden = 202,
+    Fictitious = Fake, // 046's event trading panel: a stand-in symbol (h/bind)
 }

@@ -3,7 +3,7 @@ using System.Drawing;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>Objects dragged over or dropped on a host window: the source (the first object) and the rest, at a screen point.</summary>
-public class NativeDragEventArgs : EventArgs
+public partial class NativeDragEventArgs : EventArgs
 {
     public object Source { get; }
     public object[] Data { get; }

@@ -5,4 +5,5 @@ namespace TradingPlatform.BusinessLayer;
 public enum OptionSerieType
 {
     Standard,
+    Binary, // binary option series (046's event trading panel, h/bind)
 }

@@ -59,4 +59,5 @@ public enum SymbolType
     // the chart's name (h/chartC): an option calendar spread strategy
     OptionCalendarSpreadStrategy = 140,
     Margin = 400, // the POC line's margin symbols (h/chartD)
+    Option_Binary = 141, // a binary option (046's event trading panel, h/bind)
 }

@@ -72,4 +72,6 @@ public enum VisibilityMode
     HideAlways = HiddenInGUI,
     VisibleDisabled = DisplayOnly,
     NoDispaly = HiddenInGUI,
+    // 046's bind panel (h/bind): its children's relative margins, kept in settings, not shown
+    Debug = HiddenInGUI,
 }

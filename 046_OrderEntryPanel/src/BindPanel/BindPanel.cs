@@ -411,7 +411,7 @@ namespace BindPanel
                                     new SettingItemDouble("Bottom", childPlugins[i].Window.Layout.MarginRelative.Bottom, 0) { VisibilityMode = VisibilityMode.Debug }
                                 };
 
-                                locationSettings.Add(new SettingItemGroup(childPlugins[i].ID, childPluginLocationSettings, order: 0)
+                                locationSettings.Add(new SettingItemGroup(childPlugins[i].ID, childPluginLocationSettings, sortIndex: 0)
                                 {
                                     VisibilityMode = VisibilityMode.Debug
                                 });
@@ -439,7 +439,7 @@ namespace BindPanel
                                     new SettingItemDouble("Bottom", childPluginLocation.MarginRelative.Bottom, 0) { VisibilityMode = VisibilityMode.Debug }
                                 };
 
-                                locationSettings.Add(new SettingItemGroup(childPluginLocation.ChildPluginID, childPluginLocationSettings, order: 0)
+                                locationSettings.Add(new SettingItemGroup(childPluginLocation.ChildPluginID, childPluginLocationSettings, sortIndex: 0)
                                 {
                                     VisibilityMode = VisibilityMode.Debug
                                 });
@@ -453,7 +453,7 @@ namespace BindPanel
 
                     // Saved under "childPluginsLocation" with one group per child ID. The setter
                     // reads the same path back.
-                    settings.Add(new SettingItemGroup("childPluginsLocation", locationSettings, order: 0));
+                    settings.Add(new SettingItemGroup("childPluginsLocation", locationSettings, sortIndex: 0));
                 }
                 catch (Exception e)
                 {
@@ -546,25 +546,25 @@ namespace BindPanel
                         Tag = "rename",
                         Text = loc._("Rename")
                     },
-                    unbindMenuItem = new NativeMenuItem
+                    (unbindMenuItem = new NativeMenuItem
                     {
                         Action = OnHeaderContextMenuClick,
                         Tag = "unbind",
                         Text = loc._("Unbind")
-                    },
+                    }),
                     new NativeMenuItem
                     {
                         Action = OnHeaderContextMenuClick,
                         Tag = "saveTemplate",
                         Text = loc._("Save as template")
                     },
-                    topMostMenuItem = new NativeMenuItem
+                    (topMostMenuItem = new NativeMenuItem
                     {
                         IsCheckable = true,
                         Action = OnHeaderContextMenuClick,
                         Tag = "topMost",
                         Text = loc._("Always On Top")
-                    }
+                    })
                 };
             }
         }

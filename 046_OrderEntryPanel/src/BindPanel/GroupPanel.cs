@@ -645,31 +645,31 @@ namespace BindPanel
                         Tag = "rename",
                         Text = "Rename".loc()
                     },
-                    this.ungroupMenuItem = new NativeMenuItem()
+                    (this.ungroupMenuItem = new NativeMenuItem()
                     {
                         Action = OnHeaderContextMenuClick,
                         Tag = "unbind",
                         Text = "Ungroup".loc()
-                    },
-                    this.createBindMenuItem = new NativeMenuItem()
+                    }),
+                    (this.createBindMenuItem = new NativeMenuItem()
                     {
                         Action = OnHeaderContextMenuClick,
                         Tag = "createBind",
                         Text = "Create bind".loc()
-                    },
+                    }),
                     new NativeMenuItem()
                     {
                         Action = OnHeaderContextMenuClick,
                         Tag = "saveTemplate",
                         Text = "Save as template".loc()
                     },
-                    this.topMostMenuItem = new NativeMenuItem()
+                    (this.topMostMenuItem = new NativeMenuItem()
                     {
                         IsCheckable = true,
                         Action = OnHeaderContextMenuClick,
                         Tag = "topMost",
                         Text = "Always On Top".loc()
-                    }
+                    })
                 };
             }
         }

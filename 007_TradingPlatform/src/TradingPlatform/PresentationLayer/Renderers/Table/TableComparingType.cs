@@ -60,5 +60,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         StringWithCultureIgnore = String,
         DateTimeWithMinute = DateTime,
         SortableDateTime = DateTime, // the strategies manager's log time (h/stratmgr)
+        // the event trading panel's names (h/bind)
+        DOUBLE = Double,
+        STRING = String,
     }
 }

@@ -31,6 +31,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Danger,
         // the panels' names (confirm red, ignore orange)
         Red = Danger,
-        Orange = Warning
+        Orange = Warning,
+        // the event trading panel's binary option buttons (h/bind): call as buy, put as sell, an unavailable one plain
+        Call = Buy,
+        Put = Sell,
+        PutDisabled = Default
     }
 }
