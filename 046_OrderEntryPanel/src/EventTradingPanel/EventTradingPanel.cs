@@ -479,7 +479,7 @@ namespace EventTradingPanel
                     callStrikes.TryGetValue(strike, out Symbol call);
                     putStrikes.TryGetValue(strike, out Symbol put);
 
-                    EventTradingTableItem item = new EventTradingTableItem(call, put, this);
+                    EventTradingTableItem item = new EventTradingTableItem(put, call, this);
 
                     TableRow row = table.AddItem(item);
 
@@ -526,10 +526,9 @@ namespace EventTradingPanel
 
             switch (index)
             {
-                // Column 1 is the "yes" buy button and buys Item2 of the tuple. Column 7 is the
-                // "no" buy button and buys Item1. This only holds if the table item stores the
-                // pair with the put first and the call second, because the rows are built as
-                // (call, put).
+                // Column 1 is the "yes" buy button and buys Item2 of the tuple (the call). Column 7
+                // is the "no" buy button and buys Item1 (the put): the table item stores the pair
+                // with the put first and the call second.
                 case 1: this.PlaceOrder(dataObject.Item2); break;
                 case 7: this.PlaceOrder(dataObject.Item1); break;
                 // Columns 6 and 12 are the close buttons. Each one closes the side whose buy
