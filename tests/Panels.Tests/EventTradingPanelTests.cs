@@ -39,12 +39,12 @@ public class BinaryTestVendor : Vendor
     private static MessageSymbol Option(double strike, OptionType type) => new($"{UNDERLIER}-{type}-{strike}")
     {
         Name = $"{UNDERLIER} {strike} {type}", SymbolType = SymbolType.Option_Binary, UnderlierId = UNDERLIER, StrikePrice = strike, OptionType = type,
-        TickSize = 0.01, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk
+        QuotingCurrencyAssetID = "USD", TickSize = 0.01, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk
     };
 
     public void List()
     {
-        this.PushMessage(new MessageSymbol(UNDERLIER) { Name = UNDERLIER, SymbolType = SymbolType.Indexes, TickSize = 0.01, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 10, HistoryType = HistoryType.Last });
+        this.PushMessage(new MessageSymbol(UNDERLIER) { Name = UNDERLIER, SymbolType = SymbolType.Indexes, QuotingCurrencyAssetID = "USD", TickSize = 0.01, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 10, HistoryType = HistoryType.Last });
         foreach (var k in Strikes)
             foreach (var type in new[] { OptionType.Call, OptionType.Put })
                 this.PushMessage(Option(k, type));
@@ -74,22 +74,24 @@ public class EventTradingPanelTests
 
     private static T Field<T>(object o, string name) => (T)o.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(o)!;
 
-    // The level-1 bar under the toolbar shows the chosen symbol's last, bid/ask and change as its quotes come.
+    // The level-1 bar under the toolbar shows the chosen symbol's last, bid/ask and spread as its quotes come.
     [Fact]
     public void The_level1_bar_shows_the_symbols_quotes()
     {
         var (panel, vendor, connection) = Open();
         try
         {
+            var items = Field<List<ToolbarRendererLevel1Item>>(Field<Level1BarManager>(panel, "level1BarManager"), "items");
+            foreach (var item in items.Where(i => i.Id is "Bid" or "Ask")) // shown when switched on in the bar's settings
+                item.Visible = true;
             vendor.Quote(BinaryTestVendor.UNDERLIER, 100.25, 100.5, 100.4);
             panel.OnAsyncTimer();
 
-            var items = Field<List<ToolbarRendererLevel1Item>>(Field<Level1BarManager>(panel, "level1BarManager"), "items");
             string Value(string id) => items.Single(i => i.Id == id).ValueText;
-            Assert.Equal("100.4", Value("Last"));
+            Assert.Equal("100.40", Value("Last"));
             Assert.Equal("100.25", Value("Bid"));
-            Assert.Equal("100.5", Value("Ask"));
-            Assert.False(string.IsNullOrEmpty(Value("Change")));
+            Assert.Equal("100.50", Value("Ask"));
+            Assert.StartsWith("25 ", Value("Spread"));
         }
         finally
         {
