@@ -73,4 +73,6 @@ public enum VisibilityMode
     VisibleDisabled = DisplayOnly,
     NoDispaly = HiddenInGUI,
     OnlyLinear = Visible, // 046's price statistic range: shown (h/tpo)
+    // 046's bind panel (h/bind): its children's relative margins, kept in settings, not shown
+    Debug = HiddenInGUI,
 }
