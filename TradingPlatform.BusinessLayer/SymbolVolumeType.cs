@@ -33,4 +33,6 @@ public enum SymbolVolumeType
     Total = 6,
     // the chart's volume command's name (h/chartb): a symbol without volume
     None = 50,
+    // the volume-analysis screen's side profile (h/volan): volume in the base asset
+    BaseVolume = Volume,
 }

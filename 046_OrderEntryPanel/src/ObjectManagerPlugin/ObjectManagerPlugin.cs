@@ -374,7 +374,7 @@ namespace ObjectManagerPlugin
                 x += tool.dataCacheTool.Points[i][0];
             x /= tool.dataCacheTool.Points.Length;
 
-            chart.EnsureVisible(new DateTime((long)x, DateTimeKind.Utc), EnsureVisibleType.Center);
+            chart.EnsureVisible(new DateTime((long)x, DateTimeKind.Utc), EnsureVisibleType.Middle);
 
             // The selection is cleared on every window first, so only the found drawing ends up
             // selected.
@@ -390,7 +390,7 @@ namespace ObjectManagerPlugin
                   (tool.dataCacheTool.PointLevel >= 2 && !(chart.MainCashItemSeries.LeftRelativeBorder > tool.dataCacheTool.Points[1][0] &&
                   chart.MainCashItemSeries.RightRelativeBorder < tool.dataCacheTool.Points[1][0])))
             {
-                chart.EnsureVisible(new DateTime((long)tool.dataCacheTool.Points[0][0], DateTimeKind.Utc), EnsureVisibleType.Center);
+                chart.EnsureVisible(new DateTime((long)tool.dataCacheTool.Points[0][0], DateTimeKind.Utc), EnsureVisibleType.Middle);
             }
 
             // The redraw makes the new selection and scroll position show up right away.
@@ -507,7 +507,7 @@ namespace ObjectManagerPlugin
                     controller.Initialize();
 
                     controller.IsActive = indicator.Visible;
-                    controller.Text = indicator.Indicator.VisualName;
+                    controller.Text = indicator.Indicator.ShortName;
                     SetLocalizedText(controller);
                     if (indicator.Indicator.LinesSeries.Any())
                     {

@@ -62,7 +62,7 @@ internal sealed class ClusterPluginType : IPluginType
 	public void Populate()
 	{
 		// Sends the CLOSE action with "true" for the window element before any controls are wired.
-		_ = ((IHtmlBindable)bindedObject).UpdateHtml(ID.WINDOW, HtmlAction.CLOSE, "true");
+		((IHtmlBindable)bindedObject).UpdateHtml(ID.WINDOW, HtmlAction.CLOSE, "true");
 
 		visibleCheckBox = new CheckBoxViewController(bindedObject, ID.VISIBLE);
 		visibleCheckBox.Initialize();
@@ -321,7 +321,7 @@ internal sealed class ClusterPluginType : IPluginType
 
 								// The returned result is discarded; any confirmation or refresh of
 								// the menu is left to the renderer.
-								_ = saveAsTemplate.RenameTemplate(chartObjectTemplate);
+								saveAsTemplate.RenameTemplate(chartObjectTemplate);
 							}
 						},
 						new NativeMenuItem
@@ -333,7 +333,7 @@ internal sealed class ClusterPluginType : IPluginType
 								if (i.Tag is not IChartObjectTemplate chartObjectTemplate)
 									return;
 
-								_ = saveAsTemplate.RemoveTemplate(chartObjectTemplate);
+								saveAsTemplate.RemoveTemplate(chartObjectTemplate);
 							}
 						}
 					]
@@ -343,7 +343,7 @@ internal sealed class ClusterPluginType : IPluginType
 
 		// The menu is shown by the ContextMenuPlugin through an application command. The menu
 		// object travels as PARAMETER and its own Position as POSITION.
-		_ = Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
+		Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
 		{
 			Name = "ContextMenuPlugin",
 			Parameters = new PluginParameters(

@@ -303,8 +303,8 @@ internal sealed class CustomRangeItemViewController : RangeItemViewController
     {
         base.Localize();
 
-        ((LookupViewController)fromDateTime).Label = loc._("From");
-        ((LookupViewController)toDateTime).Label = loc._("To");
+        fromDateTime.Label = loc._("From");
+        toDateTime.Label = loc._("To");
     }
 }
 

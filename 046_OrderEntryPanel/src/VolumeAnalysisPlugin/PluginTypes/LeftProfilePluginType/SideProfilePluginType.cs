@@ -115,7 +115,7 @@ namespace VolumeAnalysisPlugin.PluginTypes.LeftProfilePluginType
             {
                 showVAController = new CheckBoxViewController(browser, ID.SHOW_VA);
                 showVAController.Initialize();
-                showVAController.Checked = (bool)showVaItem;
+                showVAController.Checked = (bool)showVaItem.Value;
                 showVAController.ValueChanged += ShowVAController_ValueChanged;
                 showVAController.Label = "Show VA".loc();
                 showVAController.Populate();
@@ -126,7 +126,7 @@ namespace VolumeAnalysisPlugin.PluginTypes.LeftProfilePluginType
                 valueAreaViewSelector = new DropDownViewController(browser, ID.VA_VIEW);
                 valueAreaViewSelector.Initialize();
                 valueAreaViewSelector.Populate();
-                valueAreaViewSelector.Items = [.. vaItem.Items.Select(s => new ComboItem(s.Text, s.Value))];
+                valueAreaViewSelector.Items = [.. vaItem.Items.Select(s => new ComboItem(s.Text, (System.IComparable)s.Value))];
                 valueAreaViewSelector.Label = "Value area view".loc();
                 // The enum is cast to int so it matches the Value type of the items built from the
                 // localized selector.
@@ -219,7 +219,7 @@ namespace VolumeAnalysisPlugin.PluginTypes.LeftProfilePluginType
 
             for (var i = 0; i < types.Length; i++)
             {
-                list.Add(new ComboItem(types[i].GetLocalized(SymbolVolumeType), types[i]));
+                list.Add(new ComboItem(VolumeProfileUtils.GetLocalized(types[i], SymbolVolumeType), types[i]));
             }
 
             return list;

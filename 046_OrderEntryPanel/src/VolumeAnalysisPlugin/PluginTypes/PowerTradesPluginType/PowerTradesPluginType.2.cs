@@ -133,7 +133,7 @@ namespace VolumeAnalysisPlugin.PluginTypes.PowerTradesPluginType
             if(this.renderSettings.Settings.TryGetItemByName(this.renderSettings.Name, out var item))
             {
                 var groups = item.Value as IList<SettingItem>;
-                if (groups != null && groups.TryGetItemByName(nameof(PowerTradesSettings.TotalVolume), out var group))
+                if (groups != null && groups.TryGetItemByName(nameof(PowerTradesRendererItemSettings.TotalVolume), out var group))
                 {
                     group.Value = (double)volumeController.Value;
                     // Assigning a new list, rather than editing the item in place, is what pushes
@@ -155,7 +155,7 @@ namespace VolumeAnalysisPlugin.PluginTypes.PowerTradesPluginType
             if (this.renderSettings.Settings.TryGetItemByName(this.renderSettings.Name, out var item))
             {
                 var groups = item.Value as IList<SettingItem>;
-                if (groups != null && groups.TryGetItemByName(nameof(PowerTradesSettings.TimeInterval), out var group))
+                if (groups != null && groups.TryGetItemByName(nameof(PowerTradesRendererItemSettings.TimeInterval), out var group))
                 {
                     group.Value = (double)this.timeIntervalController.Value;
                     this.renderSettings.Settings = new List<SettingItem>()

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
@@ -159,7 +160,7 @@ namespace VolumeAnalysisPlugin.PluginTypes.StepProfilePluginType
             {
                 // The item label depends on the symbol volume type, while the stored value is the
                 // raw field, so SetValue(renderer.ContentSettings.Field) can match it.
-                list.Add(new ComboItem(types[i].GetLocalized(symbolVolumeType), types[i]));
+                list.Add(new ComboItem(VolumeProfileUtils.GetLocalized(types[i], symbolVolumeType), types[i]));
             }
 
             return list;
@@ -169,11 +170,11 @@ namespace VolumeAnalysisPlugin.PluginTypes.StepProfilePluginType
         {
             // The list order here is the order shown in the dropdown.
             return [
-                new ComboItem(StepProfilePeriod.InstrumentQuantity.GetDescription(), StepProfilePeriod.InstrumentQuantity),
-                new ComboItem(StepProfilePeriod.InstrumentVolume.GetDescription(), StepProfilePeriod.InstrumentVolume),
-                new ComboItem(StepProfilePeriod.Seconds.GetDescription(), StepProfilePeriod.Seconds),
-                new ComboItem(StepProfilePeriod.Minutes.GetDescription(), StepProfilePeriod.Minutes),
-                new ComboItem(StepProfilePeriod.Hours.GetDescription(), StepProfilePeriod.Hours)
+                new ComboItem(StepProfilePeriod.Minute.GetDescription(), StepProfilePeriod.Minute),
+                new ComboItem(StepProfilePeriod.Hour.GetDescription(), StepProfilePeriod.Hour),
+                new ComboItem(StepProfilePeriod.Day.GetDescription(), StepProfilePeriod.Day),
+                new ComboItem(StepProfilePeriod.Week.GetDescription(), StepProfilePeriod.Week),
+                new ComboItem(StepProfilePeriod.Month.GetDescription(), StepProfilePeriod.Month)
                 ];
         }
     }

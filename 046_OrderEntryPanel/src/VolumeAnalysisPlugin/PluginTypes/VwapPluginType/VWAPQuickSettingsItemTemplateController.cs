@@ -161,7 +161,7 @@ namespace VolumeAnalysisPlugin.PluginTypes.VwapPluginType
             var resultComboItems = new List<ComboItem>();
             foreach (var item in items)
             {
-                resultComboItems.Add(new ComboItem(item.Text, item.Value));
+                resultComboItems.Add(new ComboItem(item.Text, (IComparable)item.Value));
             }
 
             return resultComboItems;
