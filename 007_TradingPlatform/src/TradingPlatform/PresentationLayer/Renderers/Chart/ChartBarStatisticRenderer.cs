@@ -91,6 +91,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 			ColumnsSettings[BarStatisticField.VolumeSec] = new ChartBarStatisticRendererColumnSettings { Visible = false };
 			ColumnsSettings[BarStatisticField.BarDuration] = new ChartBarStatisticRendererColumnSettings { Visible = false };
+			// rows the core's volume-analysis fields name otherwise (TradesDelta…) or not at all: seeded by hand too (h/volan)
+			foreach (var row in new[] { BarStatisticField.DeltaFinish, BarStatisticField.DeltaTrades, BarStatisticField.DeltaTradesPercent, BarStatisticField.MinDeltaPercent, BarStatisticField.MaxDeltaPercent })
+				ColumnsSettings.TryAdd(row, new ChartBarStatisticRendererColumnSettings { Visible = false });
 
 			ColumnsSettings[BarStatisticField.Trades].Visible = true;
 			ColumnsSettings[BarStatisticField.Volume].Visible = true;
