@@ -34,24 +34,39 @@ public class VolumeAnalysisAndObjectManagerTests
         }
     }
 
+    /// <summary>Forwards to the installed host; its alerts manager answers an empty list.</summary>
+    public class AlertsFreeApplication : System.Reflection.DispatchProxy
+    {
+        public IApplication Inner;
+        private readonly object alerts = System.Reflection.DispatchProxy.Create<TradingPlatform.PresentationLayer.Plugins.CustomActions.IAlertsManager, EnumerableHeadless>();
+
+        protected override object Invoke(System.Reflection.MethodInfo targetMethod, object[] args)
+        {
+            if (targetMethod.Name == "get_Alerts")
+                return this.alerts;
+            try { return targetMethod.Invoke(this.Inner, args); }
+            catch (System.Reflection.TargetInvocationException e) { throw e.InnerException!; }
+        }
+    }
+
     private static Chart NewChart()
     {
         var application = Headless.InstallApplication();
-        var children = (Dictionary<string, object>)typeof(Headless).GetField("children", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!.GetValue(application)!;
-        lock (children)
-            if (children.GetValueOrDefault("get_Alerts") is not EnumerableHeadless)
-                children["get_Alerts"] = System.Reflection.DispatchProxy.Create<TradingPlatform.PresentationLayer.Plugins.CustomActions.IAlertsManager, EnumerableHeadless>();
-        if (Resources.Fonts == null)
+        if ((object)application is not AlertsFreeApplication)
         {
-            // Resources.Initialize needs the hidden font family name (a marker here): every font the chart draws with
-            var fonts = (Fonts)System.Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(typeof(Fonts));
-            foreach (var field in typeof(Fonts).GetFields(System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance))
-                if (field.FieldType == typeof(Font))
-                    field.SetValue(fonts, new Font(FontFamily.GenericSansSerif, 9f));
-                else if (field.FieldType == typeof(FontFamily))
-                    field.SetValue(fonts, FontFamily.GenericSansSerif);
-            typeof(Resources).GetProperty(nameof(Resources.Fonts))!.SetValue(null, fonts);
+            // the host as installed (by whichever test came first), but with an empty alerts list for the chart to read
+            var host = System.Reflection.DispatchProxy.Create<IApplication, AlertsFreeApplication>();
+            ((AlertsFreeApplication)(object)host).Inner = application;
+            typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, host);
         }
+        // Resources.Initialize needs the hidden font family name (a marker here): every font the chart draws with
+        var fonts = Resources.Fonts ?? (Fonts)System.Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(typeof(Fonts));
+        foreach (var field in typeof(Fonts).GetFields(System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance))
+            if (field.GetValue(fonts) == null && field.FieldType == typeof(Font))
+                field.SetValue(fonts, new Font(FontFamily.GenericSansSerif, 9f));
+            else if (field.GetValue(fonts) == null && field.FieldType == typeof(FontFamily))
+                field.SetValue(fonts, FontFamily.GenericSansSerif);
+        typeof(Resources).GetProperty(nameof(Resources.Fonts))!.SetValue(null, fonts);
         return new Chart(System.Reflection.DispatchProxy.Create<INativeWindow, EnumerableHeadless>(), null, null);
     }
 
