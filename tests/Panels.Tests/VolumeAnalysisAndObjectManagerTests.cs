@@ -87,6 +87,24 @@ public class VolumeAnalysisAndObjectManagerTests
         Assert.True(chart.VolumeAnalysisRenderersSet.TimeHistogramVisible);
     }
 
+    // The chart panel names the kinds without "Chart" (LeftProfile): the screen takes that name for its left-profile
+    // kind (the kinds were one enum under two sets of names) and its visible box switches the left profile.
+    [Fact]
+    public void Left_profile_screen_opened_under_the_chart_panels_name_switches_the_left_profile()
+    {
+        var chart = NewChart();
+        Assert.False(chart.VolumeAnalysisRenderersSet.LeftProfileVisible);
+        var screen = PanelTests.Open<VolumeAnalysisPlugin.VolumeAnalysisScreen>("VolumeAnalysisScreen", new PluginParameters
+        {
+            { "PARAMETER", new VolumeAnalysisParameters { Type = VolumeAnalysisPluginType.LeftProfile, Parameter = chart.VolumeAnalysisRenderersSet.LeftProfileRenderer, Chart = chart, SymbolVolumeType = SymbolVolumeType.Volume } },
+        });
+
+        var visible = ((Headless)(object)screen.Window.Browser).Handlers.Keys.Single(k => k.Id.StartsWith("sideProfile:visible") && k.Event == "change");
+        Headless.Raise(screen.Window.Browser, visible.Id, "change", true);
+
+        Assert.True(chart.VolumeAnalysisRenderersSet.LeftProfileVisible);
+    }
+
     // The object manager lists the chart's indicator; its remove button takes the indicator off the chart.
     [Fact]
     public void Object_manager_lists_the_charts_indicator_and_removes_it()
