@@ -52,13 +52,12 @@ public class VolumeAnalysisAndObjectManagerTests
     private static Chart NewChart()
     {
         var application = Headless.InstallApplication();
-        if ((object)application is not AlertsFreeApplication)
-        {
-            // the host as installed (by whichever test came first), but with an empty alerts list for the chart to read
-            var host = System.Reflection.DispatchProxy.Create<IApplication, AlertsFreeApplication>();
-            ((AlertsFreeApplication)(object)host).Inner = application;
-            typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, host);
-        }
+        // the host as installed (by whichever test came first), but with an empty alerts list for the chart's first
+        // making to read (its static alert observer); the host is put back after
+        var host = System.Reflection.DispatchProxy.Create<IApplication, AlertsFreeApplication>();
+        ((AlertsFreeApplication)(object)host).Inner = application;
+        var instance = typeof(Application).GetProperty(nameof(Application.Instance))!;
+        instance.SetValue(null, host);
         // Resources.Initialize needs the hidden font family name (a marker here): every font the chart draws with
         var fonts = Resources.Fonts ?? (Fonts)System.Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(typeof(Fonts));
         foreach (var field in typeof(Fonts).GetFields(System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance))
@@ -67,7 +66,14 @@ public class VolumeAnalysisAndObjectManagerTests
             else if (field.GetValue(fonts) == null && field.FieldType == typeof(FontFamily))
                 field.SetValue(fonts, FontFamily.GenericSansSerif);
         typeof(Resources).GetProperty(nameof(Resources.Fonts))!.SetValue(null, fonts);
-        return new Chart(System.Reflection.DispatchProxy.Create<INativeWindow, EnumerableHeadless>(), null, null);
+        try
+        {
+            return new Chart(System.Reflection.DispatchProxy.Create<INativeWindow, EnumerableHeadless>(), null, null);
+        }
+        finally
+        {
+            instance.SetValue(null, application);
+        }
     }
 
     // The chart's volume-analysis bar opens the screen on the time histogram: its visible box switches the histogram on the chart.
