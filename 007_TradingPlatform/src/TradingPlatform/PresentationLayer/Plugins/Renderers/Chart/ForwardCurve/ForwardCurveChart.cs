@@ -1,5 +1,6 @@
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
 {
+    using Resources = TradingPlatform.PresentationLayer.Plugins.Resources;
     using System;
     using System.Collections.Generic;
     using System.Drawing;
@@ -474,8 +475,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
         private void DrawHoverInfo(Graphics gr) {
             if (this.HasCorrectData && this.MouseIn) {
                 double x = 0.0;
-                if (this.낒냠냷 != null) {
-                    x = base.MainWindow.PointsConverter.GetDataX(this.낒냠냷.X);
+                if (this.mouseNativeEventArgs != null) {
+                    x = base.MainWindow.PointsConverter.GetDataX(this.mouseNativeEventArgs.X);
                 }
                 Font regular13F = Resources.Fonts.Regular13F;
                 List<HoverInfoItem> list = new List<HoverInfoItem>();
@@ -543,10 +544,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
         }
 
         public override bool ProcessMouseMove(ChartMouseNativeEventArgs e) {
-            this.낒냠냷 = e;
+            this.mouseNativeEventArgs = e;
             this.UpdateHoverState();
             // Outside a drag, only a repaint is requested so the hover readout follows the cursor.
-            if (this.낒냠냛 != ChartMouseState.Moving) {
+            if (this.MouseState != ChartMouseState.Moving) {
                 e.NeedRedraw = true;
             }
             else {

@@ -10,6 +10,8 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
 {
+    using Resources = TradingPlatform.PresentationLayer.Plugins.Resources;
+    using Utils = TradingPlatform.PresentationLayer.Renderers.Chart.Utils;
     /// <summary>
     /// Draws a row of legend plates along the top edge of the chart window, one per non-hidden
     /// item, each with a colour dot, a caption and a close glyph.
