@@ -12,4 +12,6 @@ public enum DatePickerFormat
     DateOnly = Date,
     /// <summary>A time of day (046's sessions manager: session open and close; the risk rules' time pickers).</summary>
     Time = ShortTime,
+    /// <summary>A date and time (the forward curve's expiry date picker, h/fwd).</summary>
+    UTC = DateAndTime,
 }

@@ -27,4 +27,5 @@ public enum SettingItemValueChangingBehavior
     ApplyOnlyByAction = WithConfirmation, // the chart model's name: applied when the user confirms (h/chartE)
     WindowChange = WithConfirmation, // the notification center's category filter: applied with the window's changes (h/notif)
     Disallow = Forbidden, // 046's historical symbol settings: its owner applies the values (h/sessions)
+    Int100Behavior = OnLostFocus, // the forward curve's contract count (an integer editor): applied when the editing ends (h/fwd)
 }

@@ -49,7 +49,7 @@ namespace AccountPerformancePanel
         /// double as value for sorting and a formatted string as text; other columns fall back to
         /// ToString.
         /// </summary>
-        public override (object value, string text) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             string text = null;
             object value = null;

@@ -2,7 +2,7 @@ namespace ForwardCurvePanel
 {
     public enum ForwardCurvePanelViewType
     {
-        ChartTable,
+        ChartAndTable,
         Chart,
         Table
     }

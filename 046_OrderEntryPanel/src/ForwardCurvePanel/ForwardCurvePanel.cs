@@ -566,7 +566,7 @@ namespace ForwardCurvePanel
                             VariableTick variableTick = expDate.Symbol.FindVariableTick(expDate.Symbol.Last);
                             if (variableTick != null)
                             {
-                                maxPrecision = Math.Max(maxPrecision, variableTick.Precision);
+                                maxPrecision = Math.Max(maxPrecision, variableTick.Precision ?? 0);
                             }
                         }
                     }

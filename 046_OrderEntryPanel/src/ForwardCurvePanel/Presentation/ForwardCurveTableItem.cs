@@ -49,7 +49,7 @@ namespace ForwardCurvePanel.Presentation
             }
         }
 
-        public override (object value, string formattedValue) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
+        public override (object value, string formatted) GetCellValue(int columnIndex, bool RequireFormattedValue = true, bool showUnit = true)
         {
             if (columnIndex == 0)
                 return (Index, Index.ToString());

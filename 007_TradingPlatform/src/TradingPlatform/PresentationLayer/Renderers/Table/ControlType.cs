@@ -52,5 +52,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         BUTTON = Button, // the trading signals panel's name (046, h/notif)
         TextButton = Button, // a button with a text or a glyph (the strategies manager's row buttons, h/stratmgr)
         GlyphButton = Button, // 046's backtest results table: a button drawn as its glyph
+        TradingNumeric = NumericSpinner, // the forward curve's custom price cell (h/fwd)
     }
 }

@@ -407,7 +407,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
         public override bool CheckAndSeti1(double newI1) => 
             base.MainWindow.MoveX((newI1 - this.DiagramWindow.FmaxFloatX) * base.MainWindow.XScale);
 
-        public void ResetScales(AxisTypes axis) {
+        public void ResetScales(AxisTypes axis = AxisTypes.AllAxis) {
             IChartScaler chartScaler = this.yscale?.ChartScaler;
             if (axis == AxisTypes.AllAxis) {
                 this.DiagramWindow.ResetScales(chartScaler);
