@@ -159,7 +159,7 @@ public class OptionsAnalyserChart : XYAxlesChart
 
 	public void AutoFitOverlayWindow()
 	{
-		overlayRenderer?.OverlayWindow?.AutoFit(deep: false);
+		overlayRenderer?.OverlayWindow?.AutoFit(reset: false);
 		analyzerOverlay?.ResetScales();
 		bg.IsDirty = true;
 	}
@@ -200,7 +200,7 @@ public class OptionsAnalyserChart : XYAxlesChart
 		{
 			int num = value;
 			AdjustPrecision(ref num, overlayScaleRenderer.Window);
-			string text = FormatStringGenerator.GetFormatWithPrecision(num, Application.Instance.CurrentApplicationCulture);
+			string text = FormatStringGenerator.GetFormatWithPrecision(num);
 			if (crosshair != null)
 			{
 				crosshair.yOverlayPrecisionStringFormat = text;
@@ -308,7 +308,7 @@ public class OptionsAnalyserChart : XYAxlesChart
 			ItemLeftPadding = 5,
 			ItemRightPadding = 5,
 			Height = 20,
-			Font = Fonts.UbuntuMedium8,
+			Font = TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.UbuntuMedium8,
 			BackgroundColor = Color.FromArgb(14, 28, 40),
 			BorderColor = Color.FromArgb(14, 28, 40)
 		};
@@ -503,9 +503,9 @@ public class OptionsAnalyserChart : XYAxlesChart
 
 	public override bool ProcessMouseMove(ChartMouseNativeEventArgs e)
 	{
-		lastMouseEventArgs = e;
+		mouseNativeEventArgs = e;
 		UpdateInfoWindow();
-		if (mouseState != ChartMouseState.Moving)
+		if (MouseState != ChartMouseState.Moving)
 		{
 			e.NeedRedraw = true;
 			return base.ProcessMouseMove(e);
@@ -583,7 +583,7 @@ public class OptionsAnalyserChart : XYAxlesChart
 	{
 		if (analyzerOverlay != null)
 		{
-			analyzerOverlay.ThemeChanged(forceRedraw: true);
+			analyzerOverlay.ThemeChanged(true);
 		}
 		if (infoWindowRenderer != null)
 		{
@@ -637,12 +637,12 @@ public class OptionsAnalyserChart : XYAxlesChart
 		// The panel is drawn only after a mouse event has been seen, while data exists and the
 		// pointer is inside the plot. It is clipped to the plot so it cannot spill onto the
 		// scales.
-		if (lastMouseEventArgs == null || !hasData)
+		if (mouseNativeEventArgs == null || !hasData)
 		{
 			return;
 		}
 		Rectangle clientRectangle = base.MainWindow.ClientRectangle;
-		if (clientRectangle.Contains(lastMouseEventArgs.Location) && MouseIn)
+		if (clientRectangle.Contains(mouseNativeEventArgs.Location) && MouseIn)
 		{
 			Rectangle rectangle = clientRectangle;
 			gr.SetClip(rectangle);
@@ -666,7 +666,7 @@ public class OptionsAnalyserChart : XYAxlesChart
 		{
 			CalculateOptionInfoWindow option = new CalculateOptionInfoWindow
 			{
-				Price = MainWindow.PointsConverter.GetDataX(lastMouseEventArgs.X)
+				Price = MainWindow.PointsConverter.GetDataX(mouseNativeEventArgs.X)
 			};
 			OnCalculateOptionInfoWindow?.Invoke(option);
 			if (!string.IsNullOrEmpty(option.PnL))

@@ -1,7 +1,6 @@
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.OptionsAnalyserChart
 {
     using TradingPlatform.BusinessLayer;
-    using TradingPlatform.PresentationLayer.Chart;
     using TradingPlatform.PresentationLayer.Plugins.ComponentModel;
     using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart;
     using TradingPlatform.PresentationLayer.Renderers.Chart;
@@ -14,7 +13,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.OptionsAnalyserCha
     /// Draws a boxed list of label/value pairs, either in one row or as a two-column table that is
     /// shifted to stay inside a limit rectangle.
     /// </summary>
-    public class SimpleInfoWindowRenderer
+    public partial class SimpleInfoWindowRenderer
     {
         private SimpleInfoWindowRendererMode _mode;
         private Rectangle _labelRect;

@@ -6,7 +6,7 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.OptionsAnalyserChart;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
-using static TradingPlatform.PresentationLayer.Plugins.Renderers.Resources;
+using static TradingPlatform.PresentationLayer.Plugins.Resources;
 using Line = TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve.ForwardCurveEvnorixStyledLineRenderer;
 using SeriesData = TradingPlatform.PresentationLayer.Renderers.Chart.EvnorixChartXYSeries;
 
@@ -225,10 +225,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolatilitySmileCha
         
         public override bool ProcessMouseMove(BusinessLayer.Chart.ChartMouseNativeEventArgs e)
         {
-            mouseLocation = e;
+            mouseNativeEventArgs = e;
             // Listeners get the price under the cursor on every move, including while panning.
             OnVolatilityLoad();
-            if (movingState == ChartMouseState.Moving)
+            if (MouseState == ChartMouseState.Moving)
             {
                 // The X delta is reversed relative to Y. Dragging right scrolls toward lower X
                 // values.
@@ -359,12 +359,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolatilitySmileCha
                 return;
             } 
             double price = 0;
-            if (mouseLocation != null)
+            if (mouseNativeEventArgs != null)
             {
                 // The panel lists values at the cursor's X, the strike, not at its Y.
-                price = MainWindow.PointsConverter.GetDataX(mouseLocation.X);
+                price = MainWindow.PointsConverter.GetDataX(mouseNativeEventArgs.X);
             }
-            var font = Fonts.Regular13F;
+            var font = TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.Regular13F;
             List<ov> texts = new List<ov>();
             int start = 10;
 
@@ -405,7 +405,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolatilitySmileCha
                 var ov = texts[i];
                 // Text starts at x = 15, while the box starts at x = 5. DrawingWidth's extra 10 px
                 // covers that offset.
-                gr.DrawString(ov.Name + ov.Strike + ov.IV, Fonts.Regular13F, new SolidBrush(ov.Color), 15, start);
+                gr.DrawString(ov.Name + ov.Strike + ov.IV, TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.Regular13F, new SolidBrush(ov.Color), 15, start);
                 start += 20;
             }
         }
@@ -447,7 +447,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolatilitySmileCha
             {
                 var info = new CalculateOptionInfoWindow()
                 {
-                    Price = MainWindow.PointsConverter.GetDataX(mouseLocation.X),
+                    Price = MainWindow.PointsConverter.GetDataX(mouseNativeEventArgs.X),
                 };
                 // Exceptions from the price conversion or from listeners are swallowed here, so a
                 // failing handler cannot break mouse processing.
