@@ -75,4 +75,5 @@ public enum VisibilityMode
     OnlyLinear = Visible, // 046's price statistic range: shown (h/tpo)
     // 046's bind panel (h/bind): its children's relative margins, kept in settings, not shown
     Debug = HiddenInGUI,
+    UserModeOnly = Visible, // 046's option analytics panel (h/optmain): its settings shown to the user
 }

@@ -5,7 +5,7 @@ public partial class BlackScholesPriceModel : PriceModel
 {
     public override bool IsCalculationAllowed(Symbol symbol, OptionPriceType priceType)
         => symbol != null && symbol.SymbolType == SymbolType.Option && Underlying(symbol) > 0 && symbol.StrikePrice > 0
-           && Years(symbol) > 0 && OptionPrice(symbol, priceType) > 0;
+           && Years(symbol) > 0 && (priceType == OptionPriceType.IV || OptionPrice(symbol, priceType) > 0);
 
     public override double IV(Symbol symbol, OptionPriceType priceType, double interestRate, double dividendRate)
     {

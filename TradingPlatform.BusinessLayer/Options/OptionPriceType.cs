@@ -7,4 +7,5 @@ public enum OptionPriceType
     Ask,
     Last,
     MiddlePrice,
+    IV, // h/optmain: the analyzer asks whether greeks can be drawn from a volatility (no option price needed)
 }

@@ -40,6 +40,8 @@ internal interface IOptionAnalyticsDesk : IOptionAnalyticsData, IDisposable, ILo
     /// </summary>
     void ValidateStrikesCount(int defaultStrikesCount);
 
+    void OnThemeChanged();
+
     /// <summary>
     /// ATMPrice is the underlier price used to highlight strikes around at-the-money.
     /// </summary>

@@ -180,13 +180,13 @@ public sealed class OptionAnalyticsPanel : Plugin, ILinkable, ICurrentSymbol
                 var vertTtableStrikeValidated = false;
                 if (this.verticalDeskRenederer != null && currentSymbol != null)
                 {
-                    vertTtableStrikeValidated = this.verticalDeskRenederer.ValidateStrikesCount(strikesCount);
+                    this.verticalDeskRenederer.ValidateStrikesCount(strikesCount);
                 }
 
                 var smileStrikeValidated = false;
                 if (this.volatilitySmileRenderer != null && this.currentSymbol != null)
                 {
-                    smileStrikeValidated = this.volatilitySmileRenderer.ValidateStrikesCount(strikesCount);
+                    this.volatilitySmileRenderer.ValidateStrikesCount(strikesCount);
                 }
 
                 if (OptionAnalyticsPanel.SettingsForSymbolCache.TryGetValue(this.currentSymbol, out IList<SettingItem> settings))
@@ -1488,7 +1488,7 @@ public sealed class OptionAnalyticsPanel : Plugin, ILinkable, ICurrentSymbol
                         {
                             { CurrentSymbol, contract }
                         },
-                    }),
+                    }, System.Threading.CancellationToken.None),
             }).ToList(),
         };
         this.verticalDeskRenederer.ContextMenuItems.Add(this.rolloverMenuItem);
@@ -2194,7 +2194,7 @@ public sealed class OptionAnalyticsPanel : Plugin, ILinkable, ICurrentSymbol
 
     private bool FilterTradingObjects(object dataObject)
     {
-        if (dataObject is not TradingObject tradingObject)
+        if (dataObject is not ITradingObject tradingObject)
         {
             return false;
         }

@@ -8,5 +8,6 @@ public enum WhatIfType
     TimeChange,
     // the names the what-if line list uses
     Volatility = VolatilityChange,
-    Time = TimeChange
+    Time = TimeChange,
+    TimeTick = TimeChange // the what-if popup's name
 }
