@@ -1,0 +1,64 @@
+using System.Reflection;
+using OptionAnalyticsPanel.Business;
+using OptionAnalyticsPanel.InnerRenderers;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Options;
+using TradingPlatform.PresentationLayer.Plugins;
+
+namespace Panels.Tests;
+
+/// <summary>The option analytics main panel (h/optmain): opened by the host on an option of the options test vendor.</summary>
+public class OptionAnalyticsMainPanelTests
+{
+    private static Symbol Call100 => Core.Instance.GetStrikes(Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single())
+        .Single(s => s.StrikePrice == 100 && s.OptionType == OptionType.Call);
+
+    private static OptionAnalyticsPanel.OptionAnalyticsPanel OpenPanel() => PanelTests.Open<OptionAnalyticsPanel.OptionAnalyticsPanel>("OptionAnalyticsPanel",
+        new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, Call100 }, { PluginSettingsPredefinedKeys.AccountParameter, OptionsMarket.Account } });
+
+    [Fact]
+    public void The_main_panel_opens_on_an_option_symbol_of_the_vendor()
+    {
+        var panel = OpenPanel();
+        Assert.NotNull(panel.CurrentSymbol);
+        Assert.Contains(panel.CurrentSymbol, new[] { Call100, OptionsMarket.Underlier });
+    }
+
+    [Fact]
+    public void The_analyzer_computes_the_PnL_of_a_bought_call_at_expiry_and_before()
+    {
+        var processor = OptionsMarket.Processor();
+        var limit = OptionsMarket.Connection.OrderTypes.First(t => t.Behavior == OrderTypeBehavior.Limit);
+        processor.ProcessPaper(new PaperModifyRequest { Symbol = Call100, Account = OptionsMarket.Account, Side = Side.Buy, Quantity = 1, Price = 3.4, OrderTypeId = limit.Id });
+        var positions = new List<PositionContainer> { new(processor.PaperManager.Requests.Single()) };
+        var calculate = typeof(AnalyticsRenderer).GetMethod("CalculatePnL", BindingFlags.NonPublic | BindingFlags.Static)!;
+        (double intrinsic, double pnl) PnL(double price, double daysShift)
+        {
+            var args = new object[] { processor.PricingModel, positions, price, daysShift, 0d, 0.05, OptionPriceType.MiddlePrice, 0d, 0d };
+            calculate.Invoke(null, args);
+            return ((double)args[7], (double)args[8]);
+        }
+
+        // at expiry (the what-if shift reaches the days left) the curve is the intrinsic value less the premium paid
+        Assert.Equal(6.6, PnL(110, 400).pnl, 6);
+        Assert.Equal(-3.4, PnL(90, 400).pnl, 6);
+        // before: the model's value at the leg's own volatility less the premium
+        var model = new BlackScholesPriceModel();
+        double iv = model.IV(Call100.ExpirationDate, 100, OptionType.Call, 3.4, 100, OptionPriceType.MiddlePrice, 0.05);
+        var (intrinsic, now) = PnL(110, 0);
+        Assert.Equal(6.6, intrinsic, 6);
+        Assert.Equal(model.TheorPrice(Call100.ExpirationDate, 100, OptionType.Call, 110, iv, 0.05, 0) - 3.4, now, 6);
+        Assert.True(now > intrinsic);
+    }
+
+    [Fact]
+    public void Without_an_options_licence_a_fifth_strike_is_refused()
+    {
+        var panel = OpenPanel();
+        var strikes = Core.Instance.GetStrikes(Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single()).Where(s => s.OptionType == OptionType.Call).ToList();
+        Assert.Equal(5, strikes.Count);
+        var filter = typeof(OptionAnalyticsPanel.OptionAnalyticsPanel).GetMethod("FilterStrikesByCount", BindingFlags.NonPublic | BindingFlags.Instance)!;
+        var kept = (IList<Symbol>)filter.Invoke(panel, new object[] { strikes, 5 })!;
+        Assert.Equal(4, kept.Count);
+    }
+}
