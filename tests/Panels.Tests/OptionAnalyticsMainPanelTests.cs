@@ -13,8 +13,15 @@ public class OptionAnalyticsMainPanelTests
     private static Symbol Call100 => Core.Instance.GetStrikes(Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single())
         .Single(s => s.StrikePrice == 100 && s.OptionType == OptionType.Call);
 
-    private static OptionAnalyticsPanel.OptionAnalyticsPanel OpenPanel() => PanelTests.Open<OptionAnalyticsPanel.OptionAnalyticsPanel>("OptionAnalyticsPanel",
+    private static OptionAnalyticsPanel.OptionAnalyticsPanel OpenPanel()
+    {
+        // the grid's fonts, as the desk test has them (a table panel opened first)
+        TablePanelHost.Open<OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPositionsPanel>("OptionAnalyticsPositionsPanel").Dispose();
+        lock (Headless.Settings)
+            Headless.Settings["EnableRTD"] = false;
+        return TablePanelHost.Open<OptionAnalyticsPanel.OptionAnalyticsPanel>("OptionAnalyticsPanel",
         new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, Call100 }, { PluginSettingsPredefinedKeys.AccountParameter, OptionsMarket.Account } });
+    }
 
     [Fact]
     public void The_main_panel_opens_on_an_option_symbol_of_the_vendor()
