@@ -24,11 +24,20 @@ public class OptionAnalyticsMainPanelTests
     }
 
     [Fact]
-    public void The_main_panel_opens_on_an_option_symbol_of_the_vendor()
+    public void The_main_panel_refuses_an_option_contract_and_loads_the_chain_of_its_underlier()
     {
         var panel = OpenPanel();
-        Assert.NotNull(panel.CurrentSymbol);
-        Assert.Contains(panel.CurrentSymbol, new[] { Call100, OptionsMarket.Underlier });
+        Assert.NotEqual(Call100, panel.CurrentSymbol); // the panel needs an underlier
+        panel.CurrentSymbol = Call100;
+        Assert.NotEqual(Call100, panel.CurrentSymbol);
+
+        panel.CurrentSymbol = OptionsMarket.Underlier;
+        Assert.Equal(OptionsMarket.Underlier, panel.CurrentSymbol);
+        var field = typeof(OptionAnalyticsPanel.OptionAnalyticsPanel).GetField("serriesForCurrentSymbol", BindingFlags.NonPublic | BindingFlags.Instance)!;
+        for (int i = 0; i < 100 && field.GetValue(panel) == null; i++)
+            Thread.Sleep(50);
+        var serie = Assert.Single((IList<OptionSerie>)field.GetValue(panel)!);
+        Assert.Equal(OptionsTestVendor.Expiration, serie.ExpirationDate);
     }
 
     [Fact]
