@@ -29,6 +29,9 @@ using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
 using Chart = TradingPlatform.PresentationLayer.Renderers.Chart.Chart;
 using Quote = TradingPlatform.BusinessLayer.Quote;
+using SplitContainer = TradingPlatform.PresentationLayer.Plugins.NativeControl.SplitContainer;
+using TabControl = TradingPlatform.PresentationLayer.Plugins.NativeControl.TabControl;
+using TabPage = TradingPlatform.PresentationLayer.Plugins.NativeControl.TabPage;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingPlatform.PresentationLayer.Renderers.Toolbar.ToolItems;
 using TradingPlatform.PresentationLayer.TimeSales;
@@ -37,6 +40,7 @@ using TradingPlatform.BusinessLayer.Feed;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.Screener.Service.Grpc.Server.Search;
 using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
+using Control = TradingPlatform.PresentationLayer.Plugins.NativeControl.Control;
 
 namespace ChartPanel
 {
@@ -75,7 +79,27 @@ namespace ChartPanel
 
         #region Protected fields
 
+        public override IList<SettingItem> Settings
+        {
+            get => base.Settings;
 
+            // A failure while applying settings is logged instead of thrown, so one bad saved
+            // setting does not stop the panel from loading.
+            set
+            {
+                try
+                {
+                    base.Settings = value;
+                }
+                catch (Exception ex)
+                {
+                    Core.Instance.Loggers.Log(ex);
+                }
+            }
+        }
+
+        private IPlugin TimeSalesPanel { get; set; }
+        private IPlugin PowerTradesPanel { get; set; }
 
         protected SidebarManager sidebarManager;
 
@@ -150,6 +174,7 @@ namespace ChartPanel
 
         private TimeZone previousTimeZone;
 
+        private bool showSideBar, showToolbar;
 
         #endregion Private fields
 
@@ -158,6 +183,15 @@ namespace ChartPanel
         #region Properties
         #region Plugin overridden
 
+        /// <summary>
+        /// Only the chart model settings are saved per symbol.
+        /// </summary>
+        public override IList<SettingItem> SettingsForSymbol => new List<SettingItem>
+        {
+            chart.Model.GetSettings(),
+        };
+
+        protected virtual Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCacheActive { get; } = new();
         #endregion Plugin overridden
 
         #region ManualyCreatedEntry
