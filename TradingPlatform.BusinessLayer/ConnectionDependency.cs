@@ -36,6 +36,8 @@ public enum ConnectionDependencyBehavior
     AllCases = NonNull, // risk: the risk panel's name (its assignments' connections, every state change)
     /// <summary>Depends on the listed connections, any of them (046's backtest panel: its symbols' connections).</summary>
     OneOrMore = NonNull,
+    /// <summary>Independent of the listed connections (046's option watchlist: its paper legs' connections).</summary>
+    ExcludeConnections = 20,
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

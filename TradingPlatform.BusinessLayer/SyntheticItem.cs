@@ -2,7 +2,7 @@ namespace TradingPlatform.BusinessLayer;
 
 /// <summary>A leg of a synthetic: a symbol with its coefficient (weight) and trade ratio (quantity of the leg per one
 /// synthetic).</summary>
-public class SyntheticItem : ICloneable
+public partial class SyntheticItem : ICloneable
 {
     public Symbol Symbol { get; set; }
     public double Coefficient { get; set; } = 1;

@@ -7,4 +7,5 @@ public enum SyntheticPriceModifierType
     None,
     Addition,
     Multiplication,
+    Multiply = Multiplication, // the option watchlist's name (h/optionwatch)
 }

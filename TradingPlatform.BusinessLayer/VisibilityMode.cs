@@ -76,4 +76,5 @@ public enum VisibilityMode
     // 046's bind panel (h/bind): its children's relative margins, kept in settings, not shown
     Debug = HiddenInGUI,
     UserModeOnly = Visible, // 046's option analytics panel (h/optmain): its settings shown to the user
+    NotVisibleForUser = HiddenInGUI, // 046's option watchlist (h/optionwatch): its paper legs and notes, kept in settings, not shown
 }

@@ -10,7 +10,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist;
 /// 6. Inserting, removing or reordering entries shifts every later position, so the constants below
 /// must be kept in step.
 /// </summary>
-internal class OptionWatchlistColumnDefinition
+internal partial class OptionWatchlistColumnDefinition
 {
     /// <summary>
     /// Six entries come before Strike price: Account, Symbol, Description, Symbol type, Expiration

@@ -20,7 +20,7 @@ using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 
 namespace OptionAnalyticsPanel.OptionWatchlist
 {
-    public class OptionWatchlistPanel : OptionAnalyticsPositionsPanel
+    public partial class OptionWatchlistPanel : OptionAnalyticsPositionsPanel
     {
         #region Members
 
@@ -180,7 +180,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
             var buttensActions = new List<WatchlistPanelButtonAction>();
             for (int i = 0; i < columnIds.Length; i++)
             {
-                var action = new WatchlistPanelButtonAction(allowDisableWhileTradingDisallow: false)
+                var action = new WatchlistPanelButtonAction(allowTradingPanels: false)
                 {
                     Code = codes[i]
                 };

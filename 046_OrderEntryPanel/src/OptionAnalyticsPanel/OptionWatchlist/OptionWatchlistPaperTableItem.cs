@@ -16,7 +16,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
     /// Table row for one simulated option position. Besides the position columns, it tracks the
     /// underlying's symbol and redraws when that symbol's quotes change.
     /// </summary>
-    internal class OptionWatchlistPaperTableItem : PaperPositionTableItem
+    internal partial class OptionWatchlistPaperTableItem : PaperPositionTableItem
     {
         public OptionWatchlistAdditionalInfo AdditionalInfo { get; set; }
         /// <summary>

@@ -36,5 +36,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Call = Buy,
         Put = Sell,
         PutDisabled = Default
+        ,
+        // the option watchlist's group Buy button (h/optionwatch)
+        Green = Buy
     }
 }
