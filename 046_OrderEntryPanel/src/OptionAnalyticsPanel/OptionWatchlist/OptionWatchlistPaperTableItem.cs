@@ -554,6 +554,9 @@ namespace OptionAnalyticsPanel.OptionWatchlist
                 case 51:
                     value = string.Empty;
                     break;
+                default:
+                    (value, formattedValue) = GetMetricCellValue(columnIndex);
+                    break;
             }//END SWITCH
             // Generic formatting runs only for cells the switch left unformatted. A double that is
             // NaN or default becomes empty text, and anything else uses ToString.
