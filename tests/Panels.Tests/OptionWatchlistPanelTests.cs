@@ -1,0 +1,106 @@
+using System.Reflection;
+using OptionAnalyticsPanel.AdditionalScreens;
+using OptionAnalyticsPanel.InnerRenderers;
+using OptionAnalyticsPanel.OptionWatchlist;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Options;
+using TradingPlatform.PresentationLayer.Plugins;
+
+namespace Panels.Tests;
+
+/// <summary>The option watchlist (h/optionwatch): opened by the host on the options test vendor's underlier.</summary>
+public class OptionWatchlistPanelTests
+{
+    /// <summary>What a lookup or watchlist row hands over when its symbols are dropped on the panel.</summary>
+    private sealed class Dragged(Symbol symbol) : ICurrentSymbol
+    {
+        public Symbol CurrentSymbol { get; set; } = symbol;
+    }
+
+    private static OptionWatchlistPanel Open()
+    {
+        lock (Headless.Settings)
+            Headless.Settings["EnableRTD"] = false;
+        return TablePanelHost.Open<OptionWatchlistPanel>("OptionWatchlistPanel",
+            new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, OptionsMarket.Underlier }, { PluginSettingsPredefinedKeys.AccountParameter, OptionsMarket.Account } });
+    }
+
+    private static TestAndRealPositionTable Table(OptionWatchlistPanel panel)
+        => (TestAndRealPositionTable)typeof(OptionAnalyticsPositionsPanel).GetField("positionsTable", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
+
+    private static List<OptionWatchlistPaperTableItem> Rows(OptionWatchlistPanel panel, int count)
+    {
+        var table = Table(panel);
+        for (int i = 0; i < 200 && table.RowsArray.Count < count; i++)
+            Thread.Sleep(25);
+        table.OnTickAsync();
+        return table.RowsArray.Select(r => r.item).OfType<OptionWatchlistPaperTableItem>().ToList();
+    }
+
+    private static IList<Symbol> Chain => Core.Instance.GetStrikes(Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single());
+
+    [Fact]
+    public void The_watchlist_lists_a_series_strikes_with_quotes_and_the_core_model_greeks()
+    {
+        using var panel = Open();
+        var chain = Chain;
+        Assert.Equal(10, chain.Count);
+        panel.OnDragDrop(new NativeDragEventArgs(null, chain.Select(s => (object)new Dragged(s)).ToArray(), default));
+
+        var rows = Rows(panel, 10);
+        Assert.Equal(chain.OrderBy(s => s.Id), rows.Select(r => r.CurrentSymbol).OrderBy(s => s.Id));
+        var put95 = rows.Single(r => r.CurrentSymbol.StrikePrice == 95 && r.CurrentSymbol.OptionType == OptionType.Put);
+        Assert.Equal(95d, put95.GetCellValue(OptionWatchlistColumnDefinition.STRIKE_COLUMN_ID).value);
+        Assert.Equal(put95.CurrentSymbol.Bid, put95.GetCellValue(OptionWatchlistColumnDefinition.BID_COLUMN_ID).value);
+        Assert.Equal(put95.CurrentSymbol.Ask, put95.GetCellValue(OptionWatchlistColumnDefinition.ASK_COLUMN_ID).value);
+        Assert.Equal(OptionsTestVendor.UNDERLIER, put95.GetCellValue(OptionWatchlistColumnDefinition.UNDERLIER_COLUMN_ID).value);
+        Assert.Equal(100d, put95.GetCellValue(OptionWatchlistColumnDefinition.UNDERLIER_LAST_COLUMN_ID).value);
+
+        // a bought market leg of one lot: its IV from the bid (the price it would close at), its Greeks from the model
+        var processor = panel.Processor;
+        var model = new BlackScholesPriceModel();
+        var put = put95.CurrentSymbol;
+        double iv = model.IV(put.ExpirationDate, 95, OptionType.Put, put.Bid, 100, processor.IVCalculationPrice, processor.InterestRatePercent, 0);
+        Assert.InRange(iv, 0.05, 1);
+        Assert.Equal(iv, (double)put95.GetCellValue(9).value, 6);
+        Assert.Equal(model.Delta(put, iv, processor.InterestRatePercent, 0), (double)put95.GetCellValue(OptionWatchlistColumnDefinition.DELTA_COLUMN_ID).value, 6);
+        Assert.InRange(put95.Delta, -0.5, -0.05);
+        Assert.Equal(model.Gamma(put, iv, processor.InterestRatePercent, 0), (double)put95.GetCellValue(OptionWatchlistColumnDefinition.GAMMA_COLUMN_ID).value, 6);
+        // dollar delta: the delta times the underlier's price and the lot
+        Assert.Equal(put95.Delta * 100 * 100, (double)put95.GetCellValue(OptionWatchlistColumnDefinition.DOLLAR_DELTA_COLUMN_ID).value, 6);
+    }
+
+    [Fact]
+    public void A_paper_leg_placed_from_the_watchlist_shows_its_fill_and_PnL()
+    {
+        using var panel = Open();
+        var call = Chain.Single(s => s.StrikePrice == 105 && s.OptionType == OptionType.Call);
+        // the test vendor names no quoting currency; the P/L column shows a P/L only in one
+        typeof(Symbol).GetProperty(nameof(Symbol.QuotingCurrency))!.SetValue(call, new Asset("USD"));
+        panel.OnDragDrop(new NativeDragEventArgs(null, [new Dragged(call)], default));
+        var row = Assert.Single(Rows(panel, 1));
+        Assert.Equal(OptionsMarket.Account, row.Request.Account);
+
+        // Buy: the leg goes to the broker as a market order whose comment is the leg's id
+        var vendor = (OptionsTestVendor)OptionsMarket.Connection.Vendor;
+        int placed = vendor.Placed.Count;
+        ((OptionWatchlistProcessor)panel.Processor).PlacePaper(row.Request, false);
+        var order = vendor.Placed[placed];
+        Assert.Equal((call.Id, Side.Buy, 1d, row.Request.UniqueIdHash), (order.SymbolId, order.Side, order.Quantity, order.Comment));
+
+        // the broker's fill comes back with that comment: open quantity, open price and P/L marked at the bid
+        double fill = call.Ask;
+        typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(vendor, [new MessageTrade
+        {
+            TradeId = "T-" + Guid.NewGuid().ToString("N"), SymbolId = call.Id, AccountId = OptionsTestVendor.ACCOUNT_ID, OrderId = "O-" + placed,
+            Side = Side.Buy, Price = fill, Quantity = 1, DateTime = DateTime.UtcNow, Comment = order.Comment,
+        }]);
+        Assert.Equal(1d, row.GetCellValue(OptionWatchlistColumnDefinition.OPEN_QUANTITY_COLUMN_ID).value);
+        Assert.Equal(fill, (double)row.GetCellValue(OptionWatchlistColumnDefinition.OPEN_PRICE_COLUMN_ID).value!, 6);
+        double pnl = (call.Bid - fill) * 100;
+        Assert.Equal(pnl, (double)row.GetCellValue(OptionWatchlistColumnDefinition.PNL_COLUMN_ID).value!, 6);
+        Assert.Equal(pnl, (double)row.GetCellValue(OptionWatchlistColumnDefinition.PNL_UNREALIZED_COLUMN_ID).value!, 6);
+        Assert.Equal(fill * 100, (double)row.GetCellValue(OptionWatchlistColumnDefinition.COST_COLUMN_ID).value!, 6);
+    }
+}
