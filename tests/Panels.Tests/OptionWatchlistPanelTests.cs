@@ -22,8 +22,10 @@ public class OptionWatchlistPanelTests
     {
         lock (Headless.Settings)
             Headless.Settings["EnableRTD"] = false;
-        return TablePanelHost.Open<OptionWatchlistPanel>("OptionWatchlistPanel",
+        var panel = TablePanelHost.Open<OptionWatchlistPanel>("OptionWatchlistPanel",
             new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, OptionsMarket.Underlier }, { PluginSettingsPredefinedKeys.AccountParameter, OptionsMarket.Account } });
+        panel.Localize(); // as the host does once the panel is made (its action buttons list their actions then)
+        return panel;
     }
 
     private static TestAndRealPositionTable Table(OptionWatchlistPanel panel)
@@ -102,5 +104,26 @@ public class OptionWatchlistPanelTests
         Assert.Equal(pnl, (double)row.GetCellValue(OptionWatchlistColumnDefinition.PNL_COLUMN_ID).value!, 6);
         Assert.Equal(pnl, (double)row.GetCellValue(OptionWatchlistColumnDefinition.PNL_UNREALIZED_COLUMN_ID).value!, 6);
         Assert.Equal(fill * 100, (double)row.GetCellValue(OptionWatchlistColumnDefinition.COST_COLUMN_ID).value!, 6);
+    }
+
+    [Fact]
+    public void The_watchlist_comes_back_with_its_legs_and_notes_from_its_saved_settings()
+    {
+        IList<SettingItem> saved;
+        var put = Chain.Single(s => s.StrikePrice == 90 && s.OptionType == OptionType.Put);
+        using (var panel = Open())
+        {
+            panel.OnDragDrop(new NativeDragEventArgs(null, [new Dragged(put)], default));
+            var row = Assert.Single(Rows(panel, 1));
+            ((OptionWatchlistProcessor)panel.Processor).GetAdditionalItem(row.Request.UniqueIdHash).Comment = "hedge";
+            saved = panel.Settings;
+        }
+
+        using var restored = Open();
+        restored.Settings = saved;
+        restored.Populate();
+        var leg = Assert.Single(Rows(restored, 1));
+        Assert.Equal(put, leg.CurrentSymbol);
+        Assert.Equal("hedge", leg.GetCellValue(OptionWatchlistColumnDefinition.COMMENT_COLUMN_ID).value);
     }
 }
