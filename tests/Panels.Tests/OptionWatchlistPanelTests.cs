@@ -126,4 +126,17 @@ public class OptionWatchlistPanelTests
         Assert.Equal(put, leg.CurrentSymbol);
         Assert.Equal("hedge", leg.GetCellValue(OptionWatchlistColumnDefinition.COMMENT_COLUMN_ID).value);
     }
+
+    [Fact]
+    public void The_column_menu_lists_delta_between_IV_and_gamma()
+    {
+        // mended: Delta's menu index was 110 (listed between Account and Symbol) where its neighbours go by 100s
+        using var panel = Open();
+        var menu = (NativeContextMenu)typeof(TradingPlatform.PresentationLayer.Renderers.Table.Table)
+            .GetField("HeaderContextMenu", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(Table(panel))!;
+        var columns = menu.Items.OfType<NativeMenuItem>().Select(i => ((TradingPlatform.PresentationLayer.Renderers.Table.TableColumn)i.Tag).Index).ToList();
+        int iv = columns.IndexOf(9);
+        Assert.Equal([9, OptionWatchlistColumnDefinition.DELTA_COLUMN_ID, OptionWatchlistColumnDefinition.DOLLAR_DELTA_COLUMN_ID, OptionWatchlistColumnDefinition.GAMMA_COLUMN_ID],
+            columns.Skip(iv).Take(4));
+    }
 }

@@ -27,7 +27,7 @@ internal partial class OptionWatchlistColumnDefinition
     {
         ColumnsDefinitionCache.AddRange(new List<TableColumnDefinition>
         {
-            Metric("Dollar delta", 1010, "Delta of the position times the underlier's price and the lot size"),
+            Metric("Dollar delta", 1110, "Delta of the position times the underlier's price and the lot size"),
             Metric("Dollar gamma", 1210, "Change of the dollar delta for a one-point move of the underlier"),
             Metric("Dollar gamma 1%", 1220, "Change of the dollar delta for a 1% move of the underlier"),
             Metric("Realized P/L", 3910, "P/L of the closed quantity of the watchlist's fills"),

@@ -131,7 +131,7 @@ internal partial class OptionWatchlistColumnDefinition
         },
         new(loc.key("Delta"), TableComparingType.Double)
         {
-            MenuIndex = 110, HeaderToolTip = loc.key("")
+            MenuIndex = 1100, HeaderToolTip = loc.key("")
         },
         new(loc.key("Gamma"), TableComparingType.Double)
         {
