@@ -139,4 +139,25 @@ public class OptionWatchlistPanelTests
         Assert.Equal([9, OptionWatchlistColumnDefinition.DELTA_COLUMN_ID, OptionWatchlistColumnDefinition.DOLLAR_DELTA_COLUMN_ID, OptionWatchlistColumnDefinition.GAMMA_COLUMN_ID],
             columns.Skip(iv).Take(4));
     }
+
+    [Fact]
+    public void Clear_all_stops_symbols_still_waiting_to_load()
+    {
+        // mended: the load took the panel's cancellation token and never read it, so symbols queued before "Clear all"
+        // were added after it
+        using var panel = Open();
+        var loader = (TradingPlatform.BusinessLayer.Utils.ActionBufferedProcessor)typeof(OptionWatchlistPanel)
+            .GetField("taskLoadProcessor", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
+        using var gate = new ManualResetEventSlim();
+        loader.Push(() => gate.Wait(5000)); // an earlier batch still loading
+        panel.OnDragDrop(new NativeDragEventArgs(null, Chain.Take(2).Select(s => (object)new Dragged(s)).ToArray(), default));
+
+        typeof(OptionWatchlistPanel).GetMethod("ClearAllMenuItemClick", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, [null]);
+        gate.Set();
+        loader.Push(gate.Reset);
+        for (int i = 0; i < 200 && gate.IsSet; i++)
+            Thread.Sleep(25);
+        Assert.Empty(panel.Processor.PaperManager.Requests);
+        Assert.Empty(Rows(panel, 0));
+    }
 }

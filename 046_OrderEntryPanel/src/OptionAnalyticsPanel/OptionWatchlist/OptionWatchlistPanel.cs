@@ -1069,6 +1069,8 @@ namespace OptionAnalyticsPanel.OptionWatchlist
                 // processed.
                 for (int i = 0; i < symbols.Length; i++)
                 {
+                    if (t.IsCancellationRequested)
+                        break;
                     ProcessingText = $"{loc._("Loading symbols")} ({i + 1}/{symbols.Length})";
                     var request = new PaperModifyRequest
                     {
