@@ -160,4 +160,23 @@ public class OptionWatchlistPanelTests
         Assert.Empty(panel.Processor.PaperManager.Requests);
         Assert.Empty(Rows(panel, 0));
     }
+
+    [Fact]
+    public void A_strategy_group_of_legs_is_kept_as_a_synthetic_until_it_is_removed()
+    {
+        using var panel = Open();
+        var legs = Chain.Where(s => s.StrikePrice == 100).ToArray(); // a straddle: the 100 call and put
+        panel.OnDragDrop(new NativeDragEventArgs(null, legs.Select(s => (object)new Dragged(s)).ToArray(), default));
+        var rows = Rows(panel, 2);
+        var processor = (OptionWatchlistProcessor)panel.Processor;
+
+        processor.CreateCustomStrategyGroup("Straddle", rows.Select(r => r.Request).ToList());
+        var group = Assert.Single(processor.StrategyGroupsByIDs.Values);
+        var synthetic = Assert.Single(Core.Instance.Synthetics, s => s.Name == processor.GenerateSyntheticName(group));
+        Assert.Equal(legs.OrderBy(s => s.Id), synthetic.Items.Select(i => i.Symbol).OrderBy(s => s.Id));
+        Assert.Equal(group.Requests.Select(r => r.UniqueIdHash).OrderBy(h => h), synthetic.Items.Select(i => i.TradeComment).OrderBy(h => h));
+
+        processor.RemoveStrategy(group.GroupId);
+        Assert.DoesNotContain(Core.Instance.Synthetics, s => s.Name == synthetic.Name);
+    }
 }
