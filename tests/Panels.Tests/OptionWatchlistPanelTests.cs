@@ -89,6 +89,8 @@ public class OptionWatchlistPanelTests
         int placed = vendor.Placed.Count;
         ((OptionWatchlistProcessor)panel.Processor).PlacePaper(row.Request, false);
         var order = vendor.Placed[placed];
+        lock (vendor.Placed)
+            vendor.Placed.RemoveAt(placed); // the vendor is shared: the positions panel's test counts its own order only
         Assert.Equal((call.Id, Side.Buy, 1d, row.Request.UniqueIdHash), (order.SymbolId, order.Side, order.Quantity, order.Comment));
 
         // the broker's fill comes back with that comment: open quantity, open price and P/L marked at the bid
