@@ -181,4 +181,24 @@ public class OptionWatchlistPanelTests
         processor.RemoveStrategy(group.GroupId);
         Assert.DoesNotContain(Core.Instance.Synthetics, s => s.Name == synthetic.Name);
     }
+
+    [Fact]
+    public void The_interest_rate_setting_is_a_percent_and_the_greeks_take_it_as_a_rate()
+    {
+        // mended: the "Interest rate, %" setting went to the processor as it was (5% as a rate of 5), where the price
+        // model and the option analytics panel take a fraction
+        using var panel = Open();
+        var settings = panel.Settings;
+        ((SettingItemDouble)settings.GetItemByPath("General", "InterestRate")).Value = 5d;
+        panel.Settings = settings;
+        Assert.Equal(0.05, panel.Processor.InterestRatePercent, 9);
+        Assert.Equal(5d, (double)panel.Settings.GetItemByPath("General", "InterestRate").Value, 9);
+
+        var call = Chain.Single(s => s.StrikePrice == 100 && s.OptionType == OptionType.Call);
+        panel.OnDragDrop(new NativeDragEventArgs(null, [new Dragged(call)], default));
+        var row = Assert.Single(Rows(panel, 1));
+        var model = new BlackScholesPriceModel();
+        double iv = model.IV(call.ExpirationDate, 100, OptionType.Call, call.Bid, 100, panel.Processor.IVCalculationPrice, 0.05, 0);
+        Assert.Equal(model.Rho(call, iv, 0.05, 0), row.Rho, 6);
+    }
 }

@@ -429,7 +429,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
 
                 List<SettingItem> generalSettings = new List<SettingItem>
                 {
-                    new SettingItemDouble("InterestRate", Processor.InterestRatePercent)
+                    new SettingItemDouble("InterestRate", Processor.InterestRatePercent * 100.0)
                     {
                         Increment = 0.01,
                         Minimum = 0,
@@ -501,7 +501,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
                 if (item != null) processor.Settings = item.Value as List<SettingItem>;
 
                 if (value.GetItemByPath("General", "InterestRate") is SettingItemDouble interestRate)
-                    Processor.InterestRatePercent = (double)interestRate.Value;
+                    Processor.InterestRatePercent = (double)interestRate.Value / 100.0;
 
                 if (value.GetItemByPath("General", "IVCalculationPrice") is SettingItemSelectorLocalized priceType)
                     Processor.IVCalculationPrice = (OptionPriceType)(int)((SelectItem)priceType.Value).Value;
