@@ -201,4 +201,34 @@ public class OptionWatchlistPanelTests
         double iv = model.IV(call.ExpirationDate, 100, OptionType.Call, call.Bid, 100, panel.Processor.IVCalculationPrice, 0.05, 0);
         Assert.Equal(model.Rho(call, iv, 0.05, 0), row.Rho, 6);
     }
+
+    [Fact]
+    public void The_paper_groups_sell_button_sells_every_leg_of_the_group()
+    {
+        using var panel = Open();
+        var legs = Chain.Where(s => s.StrikePrice == 110).ToArray();
+        panel.OnDragDrop(new NativeDragEventArgs(null, legs.Select(s => (object)new Dragged(s)).ToArray(), default));
+        var rows = Rows(panel, 2);
+        var table = Table(panel);
+        table.Regroup();
+        var groups = (Dictionary<string, TradingPlatform.PresentationLayer.Renderers.Table.TableGroupRow>)typeof(TradingPlatform.PresentationLayer.Renderers.Table.Table)
+            .GetField("groupRows", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(table)!;
+        var paperGroup = groups.Values.Single(g => g.GroupValue == PaperPositionTableItem.PAPER_POSITION_SORTED_NAME);
+
+        var vendor = (OptionsTestVendor)OptionsMarket.Connection.Vendor;
+        int placed = vendor.Placed.Count;
+        typeof(OptionWatchlistPanel).GetMethod("ProcessGroupRowButtonItemHandler", BindingFlags.NonPublic | BindingFlags.Instance)!
+            .Invoke(panel, [paperGroup, OptionWatchlistColumnDefinition.PLACE2_COLUMN_ID]);
+        for (int i = 0; i < 200 && vendor.Placed.Count < placed + 2; i++)
+            Thread.Sleep(25);
+        List<PlaceOrderRequestParameters> orders;
+        lock (vendor.Placed)
+        {
+            orders = vendor.Placed.Skip(placed).ToList();
+            vendor.Placed.RemoveRange(placed, orders.Count); // the vendor is shared with the positions panel's test
+        }
+        Assert.Equal(legs.Select(s => s.Id).OrderBy(id => id), orders.Select(o => o.SymbolId).OrderBy(id => id));
+        Assert.All(orders, o => Assert.Equal((Side.Sell, 1d), (o.Side, o.Quantity)));
+        Assert.Equal(rows.Select(r => r.Request.UniqueIdHash).OrderBy(h => h), orders.Select(o => o.Comment).OrderBy(h => h));
+    }
 }
