@@ -37,7 +37,7 @@ public class OptionWatchlistPanelTests
         for (int i = 0; i < 200 && table.RowsArray.Count < count; i++)
             Thread.Sleep(25);
         table.OnTickAsync();
-        return table.RowsArray.Select(r => r.item).OfType<OptionWatchlistPaperTableItem>().ToList();
+        return table.RowsArray.Where(r => r is not TradingPlatform.PresentationLayer.Renderers.Table.TableGroupRow).Select(r => r.item).OfType<OptionWatchlistPaperTableItem>().ToList();
     }
 
     private static IList<Symbol> Chain => Core.Instance.GetStrikes(Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single());
