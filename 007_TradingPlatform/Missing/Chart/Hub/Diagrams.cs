@@ -19,10 +19,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         protected int lineNumber;
 
+        /// <summary>The series line the renderer draws: its points (GetPoints) read the same line (h/accountperf).</summary>
         public int LineNumber
         {
             get => lineNumber;
-            set => lineNumber = value;
+            set { lineNumber = value; SeriesLineIndex = value; }
         }
 
         public IChartLegendSeries LegendSeries => Series as IChartLegendSeries;

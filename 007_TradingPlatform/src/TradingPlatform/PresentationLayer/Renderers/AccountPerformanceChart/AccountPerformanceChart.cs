@@ -6,6 +6,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Native;
 using static TradingPlatform.PresentationLayer.Plugins.Resources;
+using DrawingHelpers;
 
 namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart
 {
@@ -279,13 +280,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart
 			base.DrawBitmap(gr);
 
 			// drawing current bar date and value
-			if (_mouseEventArgs != null && DiagramSeries != null && DiagramSeries.Count > 0)
+			if (lastMouseEventArgs != null && DiagramSeries != null && DiagramSeries.Count > 0)
 			{
 				var mainWindowRect = mainWindow.ClientRectangle;
 				var str = LocalizationKeys.KEY_CHART_LABEL_DATE;
 				// The hovered bar is found from the main window's converter; a cursor past either
 				// end gives an index outside the series and shows the no-date text.
-				var index = (int)mainWindow.PointsConverter.GetBarIndexByScreenX(_mouseEventArgs.X);
+				var index = (int)mainWindow.PointsConverter.GetBarIndexByScreenX(lastMouseEventArgs.X);
 				if (index >= 0 && index < DiagramSeries.Count)
 				{
 					str += LocalizationKeys.TXT_COLON +
@@ -304,7 +305,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart
 		}
 		internal static void DrawLabel(Graphics gr, string text, Point startPoint, NativeHorizontalAlignment horizontalAlignment = NativeHorizontalAlignment.Left)
 		{
-			var font = Fonts.UbuntuRegular8;
+			var font = TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.UbuntuRegular8;
 
 			// Adds 20 pixels of padding to the measured text so the rounded ends of the background
 			// do not cover it.
@@ -323,7 +324,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart
 			// middle.
 			rect.Height -= 4;
 
-			gr.DrawString(text, font, new SolidBrush(Application.Instance.Themes.SelectedTheme.SecondaryTextColor), rect, Utils.StringFormatCenterCenter);
+			gr.DrawString(text, font, new SolidBrush(Application.Instance.Themes.SelectedTheme.SecondaryTextColor), rect, TradingPlatform.PresentationLayer.Renderers.Chart.Utils.StringFormatCenterCenter);
 		}
 
 		#endregion
@@ -332,7 +333,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart
 		public override void OnThemeChanged()
 		{
 			base.OnThemeChanged();
-			scaleReturnsDownSettings?.ThemeChanged(includeSubSettings: true);
+			scaleReturnsDownSettings?.ThemeChanged(true);
 		}
 
 		public void SetReturnsWindowVisible(bool value)
@@ -425,8 +426,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart
 			gr.SetClip(clientRect);
 
 			using (var sellBrush = new SolidBrush(Application.Instance.Themes.SelectedTheme.SellColor))
-			using (var averagePenDraw = Utils.ProcessPen(new Pen(Application.Instance.Themes.SelectedTheme.AccentColor), LineStyle.Dash))
-			using (var sellPenDraw = Utils.ProcessPen(new Pen(Application.Instance.Themes.SelectedTheme.SellColor), LineStyle.Dash))
+			using (var averagePenDraw = TradingPlatform.PresentationLayer.Renderers.Chart.Utils.ProcessPen(new Pen(Application.Instance.Themes.SelectedTheme.AccentColor), LineStyle.Dash))
+			using (var sellPenDraw = TradingPlatform.PresentationLayer.Renderers.Chart.Utils.ProcessPen(new Pen(Application.Instance.Themes.SelectedTheme.SellColor), LineStyle.Dash))
 			{
 				try
 				{

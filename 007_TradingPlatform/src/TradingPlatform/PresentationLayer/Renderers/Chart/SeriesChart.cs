@@ -156,11 +156,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             scaleSettings = new ChartNumberScaleRendererSettings();
             scaleSettings.StringFormatX = FormatStringGenerator.GetFormatWithPrecision(0, g.qf.냐());
-            xscale = new ChartNumberHorizontalScaleRenderer(scaleSettings)
-            {
-                Docking = DockStyle.Bottom,
-                Size = new Size(0, 25)
-            };
+            xscale = TimeRendererFactory(scaleSettings);
+            xscale.Docking = DockStyle.Bottom;
+            xscale.Size = new Size(0, 25);
 
             yscale = new ChartNumberVerticalScaleRenderer(scaleSettings)
             {
