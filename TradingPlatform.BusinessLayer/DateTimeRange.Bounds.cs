@@ -28,6 +28,8 @@ public enum DateTimeRangeType
     LastDeals = 50,
     // the week POC line's range: the calendar week holding now (it reads only the week's start) (h/chartD)
     NextCalendarInterval = Current,
+    // the account performance panel's names: a period back from now ("Last 7 Days", "Last Month") (h/accountperf)
+    Actual = Backward,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

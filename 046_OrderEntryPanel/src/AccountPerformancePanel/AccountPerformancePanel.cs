@@ -508,7 +508,7 @@ namespace AccountPerformancePanel
                     // setting is read.
                     if (value.GetItemByName("hKoef") is SettingItemDouble hKoefSetting)
                     {
-                        ReinitializeGridStructure(hKoefSetting.Value);
+                        ReinitializeGridStructure((double)hKoefSetting.Value);
                     }
                 }
                 catch (Exception ex)
@@ -530,17 +530,17 @@ namespace AccountPerformancePanel
 
                 if (value.GetItemByName("ShowReturns") is SettingItemBoolean showReturnsSetting)
                 {
-                    ShowReturns = showReturnsSetting.Value;
+                    ShowReturns = (bool)showReturnsSetting.Value;
                 }
 
                 if (value.GetItemByName("ShowDrawdowns") is SettingItemBoolean showDrawdownsSetting)
                 {
-                    ShowDrawdowns = showDrawdownsSetting.Value;
+                    ShowDrawdowns = (bool)showDrawdownsSetting.Value;
                 }
 
                 if (value.GetItemByName("MaxTradesCount") is SettingItemInteger maxTradesCountSetting)
                 {
-                    MaxTradesCount = maxTradesCountSetting.Value;
+                    MaxTradesCount = (int)maxTradesCountSetting.Value;
                 }
 
                 if (value.GetItemByName("TradesPanel") is SettingItemGroup tradesPanel && tradesPanel.Value is IList<SettingItem> tradesPanelSettings)
@@ -868,8 +868,8 @@ namespace AccountPerformancePanel
                 chartRenderer.StartBalance = 0;
 
                 chartDataSeriesManager.SetData(
-                    dateTime: obj.DateTime,
-                    pnl: 0,
+                    utcDatetime: obj.DateTime,
+                    balance: 0,
                     returns: 0,
                     drawdown: 0);
             }
@@ -879,8 +879,8 @@ namespace AccountPerformancePanel
             tradesSummary.ProcessTrade(obj);
 
             chartDataSeriesManager.SetData(
-                dateTime: obj.DateTime,
-                pnl: tradesSummary.Total.SumImpact.Value,
+                utcDatetime: obj.DateTime,
+                balance: tradesSummary.Total.SumImpact.Value,
                 returns: tradesSummary.Retuns,
                 drawdown: tradesSummary.Drawdown.Value);
 
@@ -1190,7 +1190,7 @@ namespace AccountPerformancePanel
         /// </summary>
         private bool IsAllowedTradingObject(object obj)
         {
-            if (obj is not TradingObject tradingObject)
+            if (obj is not ITradingObject tradingObject)
             {
                 return false;
             }

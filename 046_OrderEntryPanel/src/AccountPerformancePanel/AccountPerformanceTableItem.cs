@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 
 namespace AccountPerformancePanel

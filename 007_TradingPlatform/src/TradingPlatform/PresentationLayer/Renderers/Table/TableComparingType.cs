@@ -63,5 +63,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         // the event trading panel's names (h/bind)
         DOUBLE = Double,
         STRING = String,
+        // the account performance statistics' text columns (parameter name, group) (h/accountperf)
+        Auto = String,
     }
 }
