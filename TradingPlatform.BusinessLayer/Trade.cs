@@ -37,6 +37,10 @@ public partial class Trade
         this.Fee = message.Fee;
         this.Comment = message.Comment;
         this.NetPnl = message.NetPnl;
+        // the amounts' assets are the connection's assets of their ids (046's account performance groups trades by them)
+        foreach (var item in new[] { message.GrossPnl, message.Fee, message.NetPnl })
+            if (item != null && item.Asset == null && item.AssetID != null && connection != null)
+                item.Asset = connection.BusinessObjects.GetOrCreateAsset(item.AssetID);
     }
 
     /// <summary>The message this trade is made of, to send elsewhere.</summary>

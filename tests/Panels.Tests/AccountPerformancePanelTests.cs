@@ -1,0 +1,84 @@
+using System.Reflection;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.PresentationLayer.Plugins;
+using AccountPerformancePanel.Business;
+using Panel = AccountPerformancePanel.AccountPerformancePanel;
+
+namespace Panels.Tests;
+
+/// <summary>A broker whose account has a trades history in USD and EUR (gross P/L and fee of each trade).</summary>
+public class AccountPerformanceTestVendor : Vendor
+{
+    public const string VENDOR_NAME = "Panels account performance vendor";
+    public const string ACCOUNT_ID = "PERF-ACCOUNT";
+    public static readonly DateTime Start = DateTime.UtcNow.AddHours(-5);
+    public static readonly (double Gross, double Fee, string Asset)[] History = [(50, -2, "USD"), (-30, -1, "USD"), (20, -1, "USD"), (7, 0, "EUR")];
+
+    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
+
+    public override IList<MessageAccount> GetAccounts(CancellationToken token)
+        => new List<MessageAccount> { new() { AccountId = ACCOUNT_ID, AccountName = ACCOUNT_ID, Balance = 1000 } };
+
+    public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
+        => History.Select((t, i) => Trade("H" + i, Start.AddMinutes(i), t.Gross, t.Fee, t.Asset)).Where(t => t.DateTime >= parameters.From && t.DateTime <= parameters.To).ToList();
+
+    internal static MessageTrade Trade(string id, DateTime time, double gross, double fee, string asset = "USD") => new("PERF-SYM")
+    {
+        TradeId = id, AccountId = ACCOUNT_ID, Side = Side.Sell, Price = 10, Quantity = 1, DateTime = time,
+        GrossPnl = new PnLItem { AssetID = asset, Value = gross }, Fee = new PnLItem { AssetID = asset, Value = fee }
+    };
+
+    internal void Push(MessageTrade trade) => this.PushMessage(trade);
+
+    internal static readonly Lazy<Connection> Connection = new(() =>
+    {
+        Core.Instance.Initialize();
+        var connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "Account performance tests", VendorName = VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        connection.Connect();
+        Assert.True(connection.Connected);
+        return connection;
+    });
+}
+
+public class AccountPerformancePanelTests
+{
+    private static T Field<T>(Panel panel, string name) => (T)typeof(Panel).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
+
+    /// <summary>Opens the panel as the host does, on the test account and the last day, and waits for its trades.</summary>
+    private static Panel Open(int points)
+    {
+        var account = AccountPerformanceTestVendor.Connection.Value.BusinessObjects.GetAccount(AccountPerformanceTestVendor.ACCOUNT_ID);
+        var panel = TablePanelHost.Open<Panel>("AccountPerformancePanel");
+        panel.PluginState = PluginState.LaunchCompleted; // as the host sets it once the panel is shown
+        panel.Populate(new PluginParameters("range", new DateTimeRange(DateTime.UtcNow.AddDays(-1), DateTime.UtcNow.AddMinutes(1))).Add("ACCOUNT", account));
+        var series = Field<ChartSeriesManager>(panel, "chartDataSeriesManager");
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == points, 5000), "points: " + series.TradeResultSerie.Data.Count);
+        return panel;
+    }
+
+    [Fact]
+    public void The_accounts_trades_give_its_net_PnL_win_and_loss_counts_and_the_cumulative_PnL_points()
+    {
+        var panel = Open(4);
+        var summary = Field<AccountPerformancePanel.TradesSummary>(panel, "tradesSummary");
+        Assert.Equal("USD", summary.Asset.Id);
+        Assert.Equal((3, 2, 1), (summary.Total.TradesCount, summary.Win.TradesCount, summary.Loss.TradesCount));
+        Assert.Equal(36d, summary.Total.SumImpact.Value);
+        Assert.Equal(-31d, summary.Drawdown.Max);
+        Assert.Equal(-4d, summary.Commission);
+
+        // the balance window's points: a zero at the first trade, then the P/L after each trade
+        var series = Field<ChartSeriesManager>(panel, "chartDataSeriesManager");
+        Assert.Equal([0d, 48d, 17d, 36d], series.TradeResultSerie.Data);
+        Assert.Equal([0d, 0d, -31d, -12d], series.DrawdownSerie.Data);
+
+        // a trade of the account that arrives live adds its point
+        ((AccountPerformanceTestVendor)AccountPerformanceTestVendor.Connection.Value.Vendor).Push(AccountPerformanceTestVendor.Trade("LIVE", DateTime.UtcNow, -10, -1));
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == 5, 5000));
+        Assert.Equal(25d, series.TradeResultSerie.Data[^1]);
+        Assert.Equal(2, summary.Loss.TradesCount);
+        panel.Dispose();
+    }
+}
