@@ -55,6 +55,9 @@ public class AccountPerformancePanelTests
         panel.Populate(new PluginParameters("range", new DateTimeRange(DateTime.UtcNow.AddDays(-1), DateTime.UtcNow.AddMinutes(1))).Add("ACCOUNT", account));
         var series = Field<ChartSeriesManager>(panel, "chartDataSeriesManager");
         Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == points, 5000), "points: " + series.TradeResultSerie.Data.Count);
+        // the loads started before (on opening, the panel takes the core's first account) end or are cancelled
+        Thread.Sleep(300);
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == points, 5000), "points: " + series.TradeResultSerie.Data.Count);
         return panel;
     }
 
@@ -79,6 +82,23 @@ public class AccountPerformancePanelTests
         Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == 5, 5000));
         Assert.Equal(25d, series.TradeResultSerie.Data[^1]);
         Assert.Equal(2, summary.Loss.TradesCount);
+        panel.Dispose();
+    }
+
+    // Fault mended: clearing the chart's series left the points' times in place, so after another asset (or a reload) the
+    // exported chart rows carried the times of the previous points.
+    [Fact]
+    public void After_choosing_another_asset_the_exported_chart_rows_carry_that_assets_trade_times()
+    {
+        var panel = Open(4);
+        var assets = Field<TradingPlatform.PresentationLayer.Renderers.Toolbar.ToolbarRendererComboBoxItem>(panel, "assetCombobox");
+        assets.SelectedItem = assets.Items.Single(i => (string)i.Value == "EUR");
+
+        var series = Field<ChartSeriesManager>(panel, "chartDataSeriesManager");
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == 2, 5000));
+        var eurTime = AccountPerformanceTestVendor.Start.AddMinutes(3);
+        Assert.Equal([eurTime, eurTime], series.GetExporterData().Rows.Select(r => (DateTime)r.Cells[0].Value));
+        Assert.Equal([0d, 7d], series.TradeResultSerie.Data);
         panel.Dispose();
     }
 }

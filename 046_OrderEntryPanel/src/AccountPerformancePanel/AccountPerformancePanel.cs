@@ -69,6 +69,7 @@ namespace AccountPerformancePanel
 
         private DateTimeRange range;
         private CancellationTokenSource populateTableCancelationTokenSource;
+        private readonly object populateLocker = new();
         private ToolbarRendererComboBoxItem rangeController;
         private IProgress<string> progress;
         private ToolBarRendererLabelItem processingTextToolbarItem;
@@ -783,18 +784,23 @@ namespace AccountPerformancePanel
 
                 // A load that was cancelled while GetTrades was running stops here. It then
                 // neither replaces loadedTrades nor repopulates.
-                if (token.IsCancellationRequested)
+                // The check and the fill run under one lock, so a load cancelled meanwhile does not
+                // replay its trades beside the latest one (each replay clears the views first).
+                lock (populateLocker)
                 {
-                    return;
+                    if (token.IsCancellationRequested)
+                    {
+                        return;
+                    }
+
+                    // ToList runs the IsAllowedTradingObject filter now, against the account selected
+                    // at this moment.
+                    loadedTrades = trades.ToList();
+
+                    TradesPanel?.Populate(new PluginParameters("PARAMETER", loadedTrades));
+
+                    this.PopulateAssets();
                 }
-
-                // ToList runs the IsAllowedTradingObject filter now, against the account selected
-                // at this moment.
-                loadedTrades = trades.ToList();
-
-                TradesPanel?.Populate(new PluginParameters("PARAMETER", loadedTrades));
-
-                this.PopulateAssets();
             }, token);
         }
 

@@ -37,6 +37,7 @@ namespace AccountPerformancePanel.Business
         {
             itemCounter = 0;
             XSerie.StrData.Clear();
+            XSerie.DateTimeData.Clear();
             XSerie.Data.Clear();
             TradeResultSerie.Data.Clear();
             ReturnsSerie.Data.Clear();
