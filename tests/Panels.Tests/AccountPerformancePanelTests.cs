@@ -101,4 +101,19 @@ public class AccountPerformancePanelTests
         Assert.Equal([0d, 7d], series.TradeResultSerie.Data);
         panel.Dispose();
     }
+
+    // Fault mended: the series chart made its time scale directly instead of through its factory, so the account
+    // performance chart's time axis labelled its points by their sequence numbers instead of their trades' times.
+    [Fact]
+    public void The_charts_time_axis_labels_a_point_by_its_trades_time()
+    {
+        var panel = Open(4);
+        var chart = Field<TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart.AccountPerformanceChart>(panel, "chartRenderer");
+        var axis = ((TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart.AccountPerformanceWindowContainer)chart.WindowsContainer).TimeRenderer;
+        var format = axis.GetType().GetMethod("FormatValue", BindingFlags.NonPublic | BindingFlags.Instance)!;
+        var label = format.Invoke(axis, [2d, Enum.Parse(format.GetParameters()[1].ParameterType, "AxisX")]);
+        var time = Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone(AccountPerformanceTestVendor.Start.AddMinutes(1));
+        Assert.Equal(time.ToShortDateString() + " " + time.ToLongTimeString(), label);
+        panel.Dispose();
+    }
 }
