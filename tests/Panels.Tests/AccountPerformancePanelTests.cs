@@ -116,4 +116,31 @@ public class AccountPerformancePanelTests
         Assert.Equal(time.ToShortDateString() + " " + time.ToLongTimeString(), label);
         panel.Dispose();
     }
+
+    // The chart stacks its balance, returns and drawdown windows above its time axis; a window the panel hides gives its
+    // height to the others.
+    [Fact]
+    public void The_chart_stacks_balance_returns_and_drawdowns_above_its_time_axis()
+    {
+        var panel = Open(4);
+        var chart = Field<TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart.AccountPerformanceChart>(panel, "chartRenderer");
+        chart.OnResize(); // the window's 400x200 control
+        using var bitmap = new System.Drawing.Bitmap(400, 200);
+        using var graphics = System.Drawing.Graphics.FromImage(bitmap);
+        var draw = typeof(TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart.AccountPerformanceChart).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!;
+        draw.Invoke(chart, [graphics]);
+
+        var windows = chart.WindowsContainer.Windows;
+        var axis = ((TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart.AccountPerformanceWindowContainer)chart.WindowsContainer).TimeRenderer;
+        Assert.Equal(3, windows.Count);
+        Assert.True(windows[0].Rectangle.Height > 2 * windows[1].Rectangle.Height && windows[1].Rectangle.Height == windows[2].Rectangle.Height);
+        Assert.Equal(windows[0].Rectangle.Bottom, windows[1].Rectangle.Top);
+        Assert.InRange(axis.Rectangle.Top - windows[2].Rectangle.Bottom, 0, 2); // each window's share is rounded
+
+        panel.ShowReturns = false;
+        draw.Invoke(chart, [graphics]);
+        Assert.Equal(0, windows[1].Rectangle.Height);
+        Assert.Equal(windows[0].Rectangle.Bottom, windows[2].Rectangle.Top);
+        panel.Dispose();
+    }
 }

@@ -18,13 +18,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart
         /// <summary>The chart's time (X) scale, laid out along the bottom of the windows.</summary>
         public ChartNumberHorizontalScaleRenderer TimeRenderer { get; set; }
 
-        protected override void LayoutWindows(Rectangle layoutZone)
+        public override void LayoutWindows()
         {
+            // The series chart's layout places the scroller (and lays out the main window alone).
+            base.LayoutWindows();
             if (TimeRenderer == null)
-            {
-                base.LayoutWindows(layoutZone);
                 return;
-            }
+
+            // As the series chart's container: the windows keep all but 10 px of the height when a bar is shown.
+            var layoutZone = Rectangle;
+            if (scrollerRenderer.Visible || zoomRenderer.Visible)
+                layoutZone.Height -= 10;
 
             // Each window carries its own left scale (the chart puts one in each), so the series chart's container-wide
             // vertical scale is not shown.
