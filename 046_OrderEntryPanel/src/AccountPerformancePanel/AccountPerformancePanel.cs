@@ -69,6 +69,7 @@ namespace AccountPerformancePanel
 
         private DateTimeRange range;
         private CancellationTokenSource populateTableCancelationTokenSource;
+        private readonly object populateLocker = new();
         private ToolbarRendererComboBoxItem rangeController;
         private IProgress<string> progress;
         private ToolBarRendererLabelItem processingTextToolbarItem;
@@ -508,7 +509,7 @@ namespace AccountPerformancePanel
                     // setting is read.
                     if (value.GetItemByName("hKoef") is SettingItemDouble hKoefSetting)
                     {
-                        ReinitializeGridStructure(hKoefSetting.Value);
+                        ReinitializeGridStructure((double)hKoefSetting.Value);
                     }
                 }
                 catch (Exception ex)
@@ -530,17 +531,17 @@ namespace AccountPerformancePanel
 
                 if (value.GetItemByName("ShowReturns") is SettingItemBoolean showReturnsSetting)
                 {
-                    ShowReturns = showReturnsSetting.Value;
+                    ShowReturns = (bool)showReturnsSetting.Value;
                 }
 
                 if (value.GetItemByName("ShowDrawdowns") is SettingItemBoolean showDrawdownsSetting)
                 {
-                    ShowDrawdowns = showDrawdownsSetting.Value;
+                    ShowDrawdowns = (bool)showDrawdownsSetting.Value;
                 }
 
                 if (value.GetItemByName("MaxTradesCount") is SettingItemInteger maxTradesCountSetting)
                 {
-                    MaxTradesCount = maxTradesCountSetting.Value;
+                    MaxTradesCount = (int)maxTradesCountSetting.Value;
                 }
 
                 if (value.GetItemByName("TradesPanel") is SettingItemGroup tradesPanel && tradesPanel.Value is IList<SettingItem> tradesPanelSettings)
@@ -783,18 +784,23 @@ namespace AccountPerformancePanel
 
                 // A load that was cancelled while GetTrades was running stops here. It then
                 // neither replaces loadedTrades nor repopulates.
-                if (token.IsCancellationRequested)
+                // The check and the fill run under one lock, so a load cancelled meanwhile does not
+                // replay its trades beside the latest one (each replay clears the views first).
+                lock (populateLocker)
                 {
-                    return;
+                    if (token.IsCancellationRequested)
+                    {
+                        return;
+                    }
+
+                    // ToList runs the IsAllowedTradingObject filter now, against the account selected
+                    // at this moment.
+                    loadedTrades = trades.ToList();
+
+                    TradesPanel?.Populate(new PluginParameters("PARAMETER", loadedTrades));
+
+                    this.PopulateAssets();
                 }
-
-                // ToList runs the IsAllowedTradingObject filter now, against the account selected
-                // at this moment.
-                loadedTrades = trades.ToList();
-
-                TradesPanel?.Populate(new PluginParameters("PARAMETER", loadedTrades));
-
-                this.PopulateAssets();
             }, token);
         }
 
@@ -868,8 +874,8 @@ namespace AccountPerformancePanel
                 chartRenderer.StartBalance = 0;
 
                 chartDataSeriesManager.SetData(
-                    dateTime: obj.DateTime,
-                    pnl: 0,
+                    utcDatetime: obj.DateTime,
+                    balance: 0,
                     returns: 0,
                     drawdown: 0);
             }
@@ -879,8 +885,8 @@ namespace AccountPerformancePanel
             tradesSummary.ProcessTrade(obj);
 
             chartDataSeriesManager.SetData(
-                dateTime: obj.DateTime,
-                pnl: tradesSummary.Total.SumImpact.Value,
+                utcDatetime: obj.DateTime,
+                balance: tradesSummary.Total.SumImpact.Value,
                 returns: tradesSummary.Retuns,
                 drawdown: tradesSummary.Drawdown.Value);
 
@@ -1190,7 +1196,7 @@ namespace AccountPerformancePanel
         /// </summary>
         private bool IsAllowedTradingObject(object obj)
         {
-            if (obj is not TradingObject tradingObject)
+            if (obj is not ITradingObject tradingObject)
             {
                 return false;
             }
