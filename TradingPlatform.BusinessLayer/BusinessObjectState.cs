@@ -28,4 +28,5 @@ public enum BusinessObjectState
     Fair = Real,
     Hidden = 202,
     Fictitious = Fake, // 046's event trading panel: a stand-in symbol (h/bind)
+    Deleting = PendingDelete, // the DOM surface's book provider: a symbol being removed (h/domsurface)
 }

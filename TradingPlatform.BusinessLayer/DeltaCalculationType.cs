@@ -28,4 +28,7 @@ public enum DeltaCalculationType
     // the volume-analysis files' names (h/chartA): delta by the trades' bid/ask (aggressor) side, or intraday by the tick direction
     BidAsk = AggressorFlag,
     IntraDay = TickDirection,
+    // the DOM surface's names (h/domsurface): delta from tick data (the aggressor flag), from quotes (the tick direction)
+    TickData = AggressorFlag,
+    Quotes = TickDirection,
 }

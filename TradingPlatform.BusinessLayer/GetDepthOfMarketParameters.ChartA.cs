@@ -19,6 +19,9 @@ namespace TradingPlatform.BusinessLayer
     {
         None,
         ByPriceLVL = None,
+        // the DOM surface's book provider (h/domsurface): grouped by a price step, or by a step of ticks (CustomTickSize is the step in price either way)
+        PriceBased,
+        TickBased,
     }
 
     public partial class DepthOfMarket

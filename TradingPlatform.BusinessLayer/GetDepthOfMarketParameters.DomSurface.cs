@@ -6,13 +6,13 @@ namespace TradingPlatform.BusinessLayer
         /// <summary>A step to group the levels by (NaN: the book's own price levels).</summary>
         public double CustomTickSize { get; set; } = double.NaN;
 
-        /// <summary>Asked by the DOM surface; the levels of the build carry no cumulative size, so nothing is added.</summary>
+        /// <summary>Fill each level's <see cref="Level2Item.Cumulative"/> (the DOM surface's book panel asks for it).</summary>
         public bool CalculateCumulative { get; set; }
     }
 
     public partial class GetDepthOfMarketParameters
     {
-        /// <summary>Asked by the DOM surface; the levels of the build carry no imbalance, so nothing is added.</summary>
+        /// <summary>Fill each level's <see cref="Level2Item.Cumulative"/> and <see cref="Level2Item.ImbalancePercent"/>.</summary>
         public bool CalculateImbalancePercent { get; set; }
     }
 

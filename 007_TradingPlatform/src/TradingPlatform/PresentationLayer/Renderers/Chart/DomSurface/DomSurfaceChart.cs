@@ -148,11 +148,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
         {
             this.MainCashItemSeries?.RecalculateIndices();
 
-            this.VolumeAnalysisRenderersSet.VwapRenderer1.InitCalculationDataItems(false);
-            this.VolumeAnalysisRenderersSet.VwapRenderer2.InitCalculationDataItems(false);
-            this.VolumeAnalysisRenderersSet.VwapRenderer3.InitCalculationDataItems(false);
-            this.VolumeAnalysisRenderersSet.VwapRenderer4.InitCalculationDataItems(false);
-            this.VolumeAnalysisRenderersSet.VwapRenderer5.InitCalculationDataItems(false);
+            this.VolumeAnalysisRenderersSet.VwapRenderer1.LoadData(false);
+            this.VolumeAnalysisRenderersSet.VwapRenderer2.LoadData(false);
+            this.VolumeAnalysisRenderersSet.VwapRenderer3.LoadData(false);
+            this.VolumeAnalysisRenderersSet.VwapRenderer4.LoadData(false);
+            this.VolumeAnalysisRenderersSet.VwapRenderer5.LoadData(false);
 
             this.VolumeAnalysisRenderersSet.LeftProfileRenderer.Reload(true);
 
@@ -320,14 +320,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
             {
                 case NativeKey.Add:
                 case NativeKey.OemPlus:
-                    this.CommandProcessor.ExecuteCommand(new Commands.General.ZoomInChartCommand(this));
+                    this.CommandProcessor.ExecuteCommand(new Commands.General.ZoomInChartCommand(this, false));
                     keyData.Handled = true;
                     RedrawBuffer();
                     break;
 
                 case NativeKey.Subtract:
                 case NativeKey.OemMinus:
-                    this.CommandProcessor.ExecuteCommand(new Commands.General.ZoomOutChartCommand(this));
+                    this.CommandProcessor.ExecuteCommand(new Commands.General.ZoomOutChartCommand(this, false));
                     keyData.Handled = true;
                     RedrawBuffer();
                     break;
@@ -412,7 +412,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
                 var key = this.MainCashItemSeries.GetIndex(MainWindow.i1);
                 var currentTime = this.MainCashItemSeries.FindTimeExactly(MainWindow.i1);
 
-                ((DomSurfaceHistoricalData)this.MainCashItemSeries.CashItem.historicalData).Aggregate(aggregation);
+                ((DomSurfaceHistoricalData)this.MainCashItemSeries.CashItem.historicalData).Aggregate(aggregation, false);
                 ((DomSurfaceCashItemSeries)this.MainCashItemSeries).FullRecalculateIndices = true;
                 this.MainCashItemSeries.RecalculateIndices();
 
@@ -499,7 +499,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
             List<NativeMenuItem> lines = base.GetDefaultChartMenu();
             // When the additions entry is not found the index falls back to 0, so the new item
             // goes into the first menu entry instead.
-            var index = Math.Max(0, lines.FindIndex(item => item.Tag?.ToString() == loc.additions));
+            var index = Math.Max(0, lines.FindIndex(item => item.Tag?.ToString() == StandardLocKeys.View));
             lines[index].Items.Add(new Commands.General.View.ShowOrderBookChartCommand(this).ToNativeMenuItem(this.CommandProcessor, NativeMenuClickType.Classic, null));
 
             var volumeTypes = new List<NativeMenuItem> {

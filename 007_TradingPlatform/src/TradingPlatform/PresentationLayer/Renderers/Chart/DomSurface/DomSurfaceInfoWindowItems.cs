@@ -2,10 +2,11 @@ using System;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 using TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow;
+using InfoWindowCore;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 {
-    internal class DomSurface_TimeTitle_InfoWindowItem : InfoWindowItem, IInfoWindowItem
+    internal class DomSurface_TimeTitle_InfoWindowItem : InfoWindowItem, 난.난넄
     {
         public DomSurface_TimeTitle_InfoWindowItem(Chart chart) : base(chart)
         {
@@ -19,17 +20,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
         public bool DrawLabel => true;
 
-        protected override string GetLabelValue(InfoWindowData data)
+        protected override string GetFormattedValue(InfoWindowData data)
         {
             var domItem = data.DomSurfaceInfoItem;
 
             // A non-positive tick count would make no meaningful DateTime, so it is treated as no
             // hover.
             if (domItem == null || domItem.HoverWindowXValue <= 0)
-                return base.GetLabelValue(data);
+                return base.GetFormattedValue(data);
 
             var time = Core.Instance.TimeUtils.ConvertFromUTCToTimeZone(
-                new DateTime(domItem.HoverWindowXValue, DateTimeKind.Utc), Context.CurrentTimeZone);
+                new DateTime(domItem.HoverWindowXValue, DateTimeKind.Utc), chart.CurrentTimeZone);
 
             // After time-zone conversion a year of 1 or less marks an empty or minimum time, shown
             // as "-".
@@ -49,17 +50,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
         protected override string LongName => loc.key("Hovered Order");
 
-        protected override string GetLabelValue(InfoWindowData data)
+        protected override string GetFormattedValue(InfoWindowData data)
         {
             var domItem = data.DomSurfaceInfoItem;
 
             if (domItem == null)
-                return base.GetLabelValue(data);
+                return base.GetFormattedValue(data);
 
             // The hovered Y value is a free cursor position, so it is snapped to the tick size
             // before formatting.
             var price = this.Symbol.RoundPriceToTickSize(domItem.HoverWindowYValue);
-            return Symbol.FormatPrice(price, Context.Model);
+            return Symbol.FormatPrice(price, chart.Model);
         }
     }
 
@@ -73,15 +74,15 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
         protected override string LongName => loc.key("Order's Size");
 
-        protected override string GetLabelValue(InfoWindowData data)
+        protected override string GetFormattedValue(InfoWindowData data)
         {
             var domItem = data.DomSurfaceInfoItem;
 
             // Matches both a null item and a null size, so the value is only read when present.
             if (domItem is not { HoveredSize: not null })
-                return base.GetLabelValue(data);
+                return base.GetFormattedValue(data);
 
-            return Context.FormattedValueProvider.FormatQuantity(domItem.HoveredSize.Value, Symbol, Plugins.Application.Instance.NeedDisplayQuantityInLots(Symbol.SymbolType));
+            return chart.FormattedValueProvider.FormatQuantity(domItem.HoveredSize.Value, Symbol, Plugins.Application.Instance.NeedDisplayQuantityInLots(Symbol.SymbolType));
         }
     }
 
@@ -100,14 +101,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
         protected override string LongName => $"{loc.key("History Item")} {_itemNumber + 1}";
 
-        protected override string GetLabelValue(InfoWindowData data)
+        protected override string GetFormattedValue(InfoWindowData data)
         {
             var domItem = data.DomSurfaceInfoItem;
 
             // Length below _itemNumber + 1 means this slot has no trade yet; the check keeps the
             // index in range.
             if (domItem?.HistoryItems == null || domItem.HistoryItems.Length < _itemNumber + 1)
-                return base.GetLabelValue(data);
+                return base.GetFormattedValue(data);
 
             var historyItem = domItem.HistoryItems[_itemNumber];
             return Symbol.FormatPrice(historyItem.Last);
@@ -126,16 +127,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
         protected override string LongName => $"{loc.key("Size History Item")} {_itemNumber + 1}";
 
-        protected override string GetLabelValue(InfoWindowData data)
+        protected override string GetFormattedValue(InfoWindowData data)
         {
             var domItem = data.DomSurfaceInfoItem;
 
             if (domItem?.HistoryItems == null || domItem.HistoryItems.Length < _itemNumber + 1)
-                return base.GetLabelValue(data);
+                return base.GetFormattedValue(data);
 
             var historyItem = domItem.HistoryItems[_itemNumber];
 
-            return Context.FormattedValueProvider.FormatQuantity(historyItem.LastSize, Symbol, Plugins.Application.Instance.NeedDisplayQuantityInLots(Symbol.SymbolType));
+            return chart.FormattedValueProvider.FormatQuantity(historyItem.LastSize, Symbol, Plugins.Application.Instance.NeedDisplayQuantityInLots(Symbol.SymbolType));
         }
     }
 }

@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 using TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow;
+using InfoWindowCore;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 {
@@ -12,7 +13,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
         protected override void InitializeItems()
         {
-            Items = new()
+            allItems = new()
             {
                 new DomSurface_TimeTitle_InfoWindowItem(Chart),
                 new DomSurface_HoverOrder_InfoWindowItem(Chart),
@@ -23,17 +24,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
             // show the base label.
             for (int i = 0; i < 5; i++)
             {
-                Items.Add(new DomSurface_HistoryOrderPrice_InfoWindowItem(Chart, i) { Visible = true });
-                Items.Add(new DomSurface_HistoryOrderSize_InfoWindowItem(Chart, i) { Visible = true });
+                allItems.Add(new DomSurface_HistoryOrderPrice_InfoWindowItem(Chart, i) { Visible = true });
+                allItems.Add(new DomSurface_HistoryOrderSize_InfoWindowItem(Chart, i) { Visible = true });
             }
 
             // All three chart types share the same list instance, so a change to Items shows up in
             // each of them.
-            ItemsCatalog = new Dictionary<InfoWindowShowingType, List<InfoWindowItem>>
+            itemsByShowingType = new Dictionary<InfoWindowShowingType, List<InfoWindowItem>>
             {
-                [InfoWindowShowingType.LastChart] = Items,
-                [InfoWindowShowingType.IntradayAbsoluteChart] = Items,
-                [InfoWindowShowingType.TicksAbsoluteChart] = Items,
+                [InfoWindowShowingType.LastChart] = allItems,
+                [InfoWindowShowingType.IntradayAbsoluteChart] = allItems,
+                [InfoWindowShowingType.TicksAbsoluteChart] = allItems,
             };
         }
 

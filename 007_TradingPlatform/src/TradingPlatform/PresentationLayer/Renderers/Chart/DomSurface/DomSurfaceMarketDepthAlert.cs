@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 /// <summary>
 /// Represents a configurable alert filter for a specific market depth signal level.
 /// </summary>
-public class DomSurfaceMarketDepthAlert : ICustomizable
+public partial class DomSurfaceMarketDepthAlert : ICustomizable
 {
     public readonly int Id;
 
@@ -30,16 +30,16 @@ public class DomSurfaceMarketDepthAlert : ICustomizable
         {
             var list = new List<SettingItem>()
             {
-                new SettingItemBooleanSwitcher($"{nameof(Enable)}{Id}", Enable, 0) { Text = loc._($"{nameof(Enable)}{Id}", category: Group), ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution }
+                new SettingItemBooleanSwitcher($"{nameof(Enable)}{Id}", Enable, 0) { Text = loc._($"{nameof(Enable)}{Id}", localizationGroup: Group), ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution }
             };
 
             // The sound, limits and session items are shown only while the Enable switch for this
             // Id is on.
             var eventSignalsEnabled = new SettingItemRelationVisibility($"{nameof(Enable)}{Id}", true);
 
-            list.Add(new SettingItemFile($"{nameof(SoundPath)}{Id}", SoundPath, filter: FilesHelper.SoundFilesFilter, tag: 0) { Text = loc._("Sound path:", category: Group), DefaultFolder = FilesHelper.SoundsFolder, Relation = eventSignalsEnabled });
-            list.Add(new SettingItemDouble($"{nameof(MaxFilterValue)}{Id}", MaxFilterValue, 0) { Text = loc._("Max filter value:", category: Group), Minimum = 0, Maximum = 1_000_000_000_000, Increment = 1e-10, DecimalPlaces = 10, ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution, Relation = eventSignalsEnabled });
-            list.Add(new SettingItemDouble($"{nameof(MinFilterValue)}{Id}", MinFilterValue, 0) { Text = loc._("Min filter value:", category: Group), Minimum = 0, Maximum = 1_000_000_000_000, Increment = 1e-10, DecimalPlaces = 10, ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution, Relation = eventSignalsEnabled });
+            list.Add(new SettingItemFile($"{nameof(SoundPath)}{Id}", SoundPath, filter: FilesHelper.DEFAULT_SOUND_EXTENSION_FILTER, sortIndex: 0) { Text = loc._("Sound path:", localizationGroup: Group), DefaultFolder = FilesHelper.SoundsFolder, Relation = eventSignalsEnabled });
+            list.Add(new SettingItemDouble($"{nameof(MaxFilterValue)}{Id}", MaxFilterValue, 0) { Text = loc._("Max filter value:", localizationGroup: Group), Minimum = 0, Maximum = 1_000_000_000_000, Increment = 1e-10, DecimalPlaces = 10, ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution, Relation = eventSignalsEnabled });
+            list.Add(new SettingItemDouble($"{nameof(MinFilterValue)}{Id}", MinFilterValue, 0) { Text = loc._("Min filter value:", localizationGroup: Group), Minimum = 0, Maximum = 1_000_000_000_000, Increment = 1e-10, DecimalPlaces = 10, ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution, Relation = eventSignalsEnabled });
 
             var noSessionSelectItem = new SelectItem("No session", null);
             var sessionSelectItems = new List<SelectItem>() { noSessionSelectItem };
@@ -47,7 +47,7 @@ public class DomSurfaceMarketDepthAlert : ICustomizable
             // Session ids are compared as object references, so a match needs the same boxed
             // instance. Without a match, the first entry is selected, which is "No session".
             var sessionIndicatorSelect = sessionSelectItems.FirstOrDefault(x => (object)x.Value == (object)SessionsContainer?.Id) ?? sessionSelectItems.First();
-            list.Add(new SettingItemSelectorLocalized($"{nameof(SessionsContainer)}{Id}", sessionIndicatorSelect, sessionSelectItems, 0) { Text = loc._("Filter Session:", category: Group), ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution, Relation = eventSignalsEnabled });
+            list.Add(new SettingItemSelectorLocalized($"{nameof(SessionsContainer)}{Id}", sessionIndicatorSelect, sessionSelectItems, 0) { Text = loc._("Filter Session:", localizationGroup: Group), ValueChangingBehavior = SettingItemValueChangingBehavior.RequireApplyingForExecution, Relation = eventSignalsEnabled });
 
             return list;
         }
@@ -83,7 +83,7 @@ public class DomSurfaceMarketDepthAlert : ICustomizable
                 {
                     // The session is looked up by the selected value's string form. When "No
                     // session" is chosen, the key passed is null.
-                    SessionsContainer = Core.Instance.CustomSessions[sessionSelectItem.Value?.ToString()];
+                    SessionsContainer = Core.Instance.CustomSessions[sessionSelectItem.Value?.ToString()] as CustomSessionsContainer;
                 }
             }
         }

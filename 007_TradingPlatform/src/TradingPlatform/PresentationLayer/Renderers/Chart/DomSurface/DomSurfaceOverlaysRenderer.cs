@@ -35,7 +35,7 @@ public class DomSurfaceOverlaysRenderer : ChartBaseRenderer
 			{
 				// Removes the volume strip's share, so lines stay above it; 30 percent of 340
 				// leaves 238 pixels.
-				rectangle.Height -= (int)((double)rectangle.Height * domSurfaceVolumeRenderer.HeightPercent / 100.0);
+				rectangle.Height -= (int)((double)rectangle.Height * domSurfaceVolumeRenderer.BarHeightPMax / 100.0);
 			}
 
 			ChartCashItemSeriesCacheScreenDataStorage chartScreenData = chartRendererDrawingAdvancedParams.EvnorixChart.MainCashItemSeries.ChartScreenData;

@@ -598,11 +598,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
         {
             int[][] rgba =
             {
-                new[] { OrderFlowRendererSettings.HeatmapColor1.A, OrderFlowRendererSettings.HeatmapColor1.R, OrderFlowRendererSettings.HeatmapColor1.G, OrderFlowRendererSettings.HeatmapColor1.B },
-                new[] { OrderFlowRendererSettings.HeatmapColor2.A, OrderFlowRendererSettings.HeatmapColor2.R, OrderFlowRendererSettings.HeatmapColor2.G, OrderFlowRendererSettings.HeatmapColor2.B },
-                new[] { OrderFlowRendererSettings.HeatmapColor3.A, OrderFlowRendererSettings.HeatmapColor3.R, OrderFlowRendererSettings.HeatmapColor3.G, OrderFlowRendererSettings.HeatmapColor3.B },
-                new[] { OrderFlowRendererSettings.HeatmapColor4.A, OrderFlowRendererSettings.HeatmapColor4.R, OrderFlowRendererSettings.HeatmapColor4.G, OrderFlowRendererSettings.HeatmapColor4.B },
-                new[] { OrderFlowRendererSettings.HeatmapColor5.A, OrderFlowRendererSettings.HeatmapColor5.R, OrderFlowRendererSettings.HeatmapColor5.G, OrderFlowRendererSettings.HeatmapColor5.B }
+                new int[] { OrderFlowRendererSettings.HeatmapColor1.A, OrderFlowRendererSettings.HeatmapColor1.R, OrderFlowRendererSettings.HeatmapColor1.G, OrderFlowRendererSettings.HeatmapColor1.B },
+                new int[] { OrderFlowRendererSettings.HeatmapColor2.A, OrderFlowRendererSettings.HeatmapColor2.R, OrderFlowRendererSettings.HeatmapColor2.G, OrderFlowRendererSettings.HeatmapColor2.B },
+                new int[] { OrderFlowRendererSettings.HeatmapColor3.A, OrderFlowRendererSettings.HeatmapColor3.R, OrderFlowRendererSettings.HeatmapColor3.G, OrderFlowRendererSettings.HeatmapColor3.B },
+                new int[] { OrderFlowRendererSettings.HeatmapColor4.A, OrderFlowRendererSettings.HeatmapColor4.R, OrderFlowRendererSettings.HeatmapColor4.G, OrderFlowRendererSettings.HeatmapColor4.B },
+                new int[] { OrderFlowRendererSettings.HeatmapColor5.A, OrderFlowRendererSettings.HeatmapColor5.R, OrderFlowRendererSettings.HeatmapColor5.G, OrderFlowRendererSettings.HeatmapColor5.B }
             };
 
             oldHeatmapColor1 = OrderFlowRendererSettings.HeatmapColor1;

@@ -3,6 +3,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 using System.Drawing;
 using BusinessLayer;
 using Application = TradingPlatform.PresentationLayer.Plugins.Application;
+using Strings = TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface.DomSurfaceStrings;
 
 public class DomSurfaceSettings : ICustomizable
 {

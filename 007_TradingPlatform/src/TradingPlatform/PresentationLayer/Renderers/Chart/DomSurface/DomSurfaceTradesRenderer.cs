@@ -77,7 +77,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 				int baseS = (int)Math.Round(chart.MainWindow.XScale / 2.0);
 				// In Auto mode the size reference becomes the largest LastSize among visible
 				// non-gap traded items; it stays 0 when none traded.
-				if (TradesOrderFlowRendererSettings.TradesSizeMode == TradesSizeType.Auto)
+				if (TradesOrderFlowRendererSettings.TradesSizeMode == TradesOrderTalveZosSizeMode.Auto)
 				{
 					double CustomTradeSize = 0.0;
 					for (int i = chartScreenData.Count - 1; i >= 0; i--)

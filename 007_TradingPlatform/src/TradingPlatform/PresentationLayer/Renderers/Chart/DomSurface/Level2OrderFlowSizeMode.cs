@@ -6,6 +6,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
     public enum Level2OrderFlowSizeMode
     {
         Auto,
-        Custom
+        Custom,
+        // the heat map renderer's name (h/domsurface): the auto mode, bounds cut off by percent of the measured maximum
+        Normalized = Auto,
     }
 }

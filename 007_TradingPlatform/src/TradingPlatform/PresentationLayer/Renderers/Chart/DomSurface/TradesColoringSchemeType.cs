@@ -7,6 +7,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
     {
         Default,
         AggressorFlag,
-        TickDirection
+        TickDirection,
+        // the settings' name (h/domsurface): the default choice, resolved by the symbol's delta calculation
+        None = Default,
     }
 }

@@ -1,0 +1,107 @@
+// DOM surface (h/domsurface): stand-in for the hidden string holder the DOM surface settings read (its texts are absent):
+// each member is a marker made from its own name (the same marker the holder Plugins.Strings gives); no text is guessed.
+// The settings file names it Strings (a using alias), so it does not meet the shared holder Plugins.Strings.
+namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
+{
+    internal static class DomSurfaceStrings
+    {
+        public const string ASK_LINE_COLOR = "{Strings.ASK_LINE_COLOR}";
+        public const string ASK_LINE_COLOR_TITLE = "{Strings.ASK_LINE_COLOR_TITLE}";
+        public const string AUTO = "{Strings.AUTO}";
+        public const string BICHROME_BUY_COLOR = "{Strings.BICHROME_BUY_COLOR}";
+        public const string BICHROME_BUY_COLOR_TITLE = "{Strings.BICHROME_BUY_COLOR_TITLE}";
+        public const string BICHROME_SELL_COLOR = "{Strings.BICHROME_SELL_COLOR}";
+        public const string BICHROME_SELL_COLOR_TITLE = "{Strings.BICHROME_SELL_COLOR_TITLE}";
+        public const string BID_LINE_COLOR = "{Strings.BID_LINE_COLOR}";
+        public const string BID_LINE_COLOR_TITLE = "{Strings.BID_LINE_COLOR_TITLE}";
+        public const string CUSTOM = "{Strings.CUSTOM}";
+        public const string DEPENDS_ON_TRADE_SIZE = "{Strings.DEPENDS_ON_TRADE_SIZE}";
+        public const string DEPTH_ALERT = "{Strings.DEPTH_ALERT}";
+        public const string DOM_LEVELS_CONTRAST = "{Strings.DOM_LEVELS_CONTRAST}";
+        public const string DOM_LEVELS_CONTRAST_TITLE = "{Strings.DOM_LEVELS_CONTRAST_TITLE}";
+        public const string DOM_LEVELS_COUNT = "{Strings.DOM_LEVELS_COUNT}";
+        public const string DOM_LEVELS_COUNT_TITLE = "{Strings.DOM_LEVELS_COUNT_TITLE}";
+        public const string EDGE = "{Strings.EDGE}";
+        public const string EXTEND_PRICE_LEVELS = "{Strings.EXTEND_PRICE_LEVELS}";
+        public const string EXTEND_PRICE_LEVELS_TITLE = "{Strings.EXTEND_PRICE_LEVELS_TITLE}";
+        public const string FILL = "{Strings.FILL}";
+        public const string FIXED = "{Strings.FIXED}";
+        public const string HEATMAP_COLOR1 = "{Strings.HEATMAP_COLOR1}";
+        public const string HEATMAP_COLOR1_TITLE = "{Strings.HEATMAP_COLOR1_TITLE}";
+        public const string HEATMAP_COLOR2 = "{Strings.HEATMAP_COLOR2}";
+        public const string HEATMAP_COLOR2_TITLE = "{Strings.HEATMAP_COLOR2_TITLE}";
+        public const string HEATMAP_COLOR3 = "{Strings.HEATMAP_COLOR3}";
+        public const string HEATMAP_COLOR3_TITLE = "{Strings.HEATMAP_COLOR3_TITLE}";
+        public const string HEATMAP_COLOR4 = "{Strings.HEATMAP_COLOR4}";
+        public const string HEATMAP_COLOR4_TITLE = "{Strings.HEATMAP_COLOR4_TITLE}";
+        public const string HEATMAP_COLOR5 = "{Strings.HEATMAP_COLOR5}";
+        public const string HEATMAP_COLOR5_TITLE = "{Strings.HEATMAP_COLOR5_TITLE}";
+        public const string HISTORY_DEPTH = "{Strings.HISTORY_DEPTH}";
+        public const string HISTORY_DEPTH_12_HOURS = "{Strings.HISTORY_DEPTH_12_HOURS}";
+        public const string HISTORY_DEPTH_1_DAY = "{Strings.HISTORY_DEPTH_1_DAY}";
+        public const string HISTORY_DEPTH_1_HOUR = "{Strings.HISTORY_DEPTH_1_HOUR}";
+        public const string HISTORY_DEPTH_3_HOURS = "{Strings.HISTORY_DEPTH_3_HOURS}";
+        public const string HISTORY_DEPTH_6_HOURS = "{Strings.HISTORY_DEPTH_6_HOURS}";
+        public const string HISTORY_DEPTH_TITLE = "{Strings.HISTORY_DEPTH_TITLE}";
+        public const string HISTORY_DEPTH_UNLIMITED = "{Strings.HISTORY_DEPTH_UNLIMITED}";
+        public const string Interface = "{Strings.Interface}";
+        public const string LAST_LINE_COLOR = "{Strings.LAST_LINE_COLOR}";
+        public const string LAST_LINE_COLOR_TITLE = "{Strings.LAST_LINE_COLOR_TITLE}";
+        public const string LEVEL2_COLORING_MODE = "{Strings.LEVEL2_COLORING_MODE}";
+        public const string LEVEL2_COLORING_MODE_TITLE = "{Strings.LEVEL2_COLORING_MODE_TITLE}";
+        public const string LEVEL2_ORDERS_MAX_SIZE = "{Strings.LEVEL2_ORDERS_MAX_SIZE}";
+        public const string LEVEL2_ORDERS_MAX_SIZE_TITLE = "{Strings.LEVEL2_ORDERS_MAX_SIZE_TITLE}";
+        public const string LEVEL2_ORDERS_MIN_SIZE = "{Strings.LEVEL2_ORDERS_MIN_SIZE}";
+        public const string LEVEL2_ORDERS_MIN_SIZE_TITLE = "{Strings.LEVEL2_ORDERS_MIN_SIZE_TITLE}";
+        public const string LEVEL2_SIZE_MODE = "{Strings.LEVEL2_SIZE_MODE}";
+        public const string LEVEL2_SIZE_MODE_TITLE = "{Strings.LEVEL2_SIZE_MODE_TITLE}";
+        public const string LOWER_CUTOFF = "{Strings.LOWER_CUTOFF}";
+        public const string LOWER_CUTOFF_TITLE = "{Strings.LOWER_CUTOFF_TITLE}";
+        public const string Level2 = "{Strings.Level2}";
+        public const string Level2ColoringModeBichrome = "{Strings.Level2ColoringModeBichrome}";
+        public const string Level2ColoringModeFullColors = "{Strings.Level2ColoringModeFullColors}";
+        public const string Level2ColoringModeMonochrome = "{Strings.Level2ColoringModeMonochrome}";
+        public const string MAX_POINT_COUNT = "{Strings.MAX_POINT_COUNT}";
+        public const string MAX_POINT_COUNT_TITLE = "{Strings.MAX_POINT_COUNT_TITLE}";
+        public const string MONOCHROME_COLOR = "{Strings.MONOCHROME_COLOR}";
+        public const string MONOCHROME_COLOR_TITLE = "{Strings.MONOCHROME_COLOR_TITLE}";
+        public const string SHOW_BID_ASK_LINE = "{Strings.SHOW_BID_ASK_LINE}";
+        public const string SHOW_BID_ASK_LINE_TITLE = "{Strings.SHOW_BID_ASK_LINE_TITLE}";
+        public const string SHOW_DOM_LEVELS = "{Strings.SHOW_DOM_LEVELS}";
+        public const string SHOW_DOM_LEVELS_TITLE = "{Strings.SHOW_DOM_LEVELS_TITLE}";
+        public const string SHOW_LAST_LINE = "{Strings.SHOW_LAST_LINE}";
+        public const string SHOW_LAST_LINE_TITLE = "{Strings.SHOW_LAST_LINE_TITLE}";
+        public const string TRADES_SIZE_MODE = "{Strings.TRADES_SIZE_MODE}";
+        public const string TRADES_SIZE_MODE_TITLE = "{Strings.TRADES_SIZE_MODE_TITLE}";
+        public const string TRADE_BUY_COLOR = "{Strings.TRADE_BUY_COLOR}";
+        public const string TRADE_BUY_COLOR_TITLE = "{Strings.TRADE_BUY_COLOR_TITLE}";
+        public const string TRADE_MARKER_OPACITY = "{Strings.TRADE_MARKER_OPACITY}";
+        public const string TRADE_MARKER_OPACITY_TITLE = "{Strings.TRADE_MARKER_OPACITY_TITLE}";
+        public const string TRADE_MARKER_SCALING = "{Strings.TRADE_MARKER_SCALING}";
+        public const string TRADE_MARKER_SCALING_TITLE = "{Strings.TRADE_MARKER_SCALING_TITLE}";
+        public const string TRADE_MARKER_SIZE = "{Strings.TRADE_MARKER_SIZE}";
+        public const string TRADE_MARKER_SIZE_TITLE = "{Strings.TRADE_MARKER_SIZE_TITLE}";
+        public const string TRADE_MARKER_SIZE_TYPE = "{Strings.TRADE_MARKER_SIZE_TYPE}";
+        public const string TRADE_MARKER_SIZE_TYPE_TITLE = "{Strings.TRADE_MARKER_SIZE_TYPE_TITLE}";
+        public const string TRADE_MARKER_TYPE = "{Strings.TRADE_MARKER_TYPE}";
+        public const string TRADE_MARKER_TYPE_TITLE = "{Strings.TRADE_MARKER_TYPE_TITLE}";
+        public const string TRADE_MAX_SIZE = "{Strings.TRADE_MAX_SIZE}";
+        public const string TRADE_MAX_SIZE_TITLE = "{Strings.TRADE_MAX_SIZE_TITLE}";
+        public const string TRADE_MIN_SIZE = "{Strings.TRADE_MIN_SIZE}";
+        public const string TRADE_MIN_SIZE_TITLE = "{Strings.TRADE_MIN_SIZE_TITLE}";
+        public const string TRADE_NEUTRAL_COLOR = "{Strings.TRADE_NEUTRAL_COLOR}";
+        public const string TRADE_NEUTRAL_COLOR_TITLE = "{Strings.TRADE_NEUTRAL_COLOR_TITLE}";
+        public const string TRADE_SELL_COLOR = "{Strings.TRADE_SELL_COLOR}";
+        public const string TRADE_SELL_COLOR_TITLE = "{Strings.TRADE_SELL_COLOR_TITLE}";
+        public const string TradeColoringScheme = "{Strings.TradeColoringScheme}";
+        public const string TradeColoringSchemeTitle = "{Strings.TradeColoringSchemeTitle}";
+        public const string Trades = "{Strings.Trades}";
+        public const string TradesColoringSchemeNothing = "{Strings.TradesColoringSchemeNothing}";
+        public const string TradesColoringSchemeOwnAggressor = "{Strings.TradesColoringSchemeOwnAggressor}";
+        public const string TradesColoringSchemeTickDirection = "{Strings.TradesColoringSchemeTickDirection}";
+        public const string TradesDeltaFrom = "{Strings.TradesDeltaFrom}";
+        public const string TradesDeltaInterval = "{Strings.TradesDeltaInterval}";
+        public const string UPPER_CUTOFF = "{Strings.UPPER_CUTOFF}";
+        public const string UPPER_CUTOFF_TITLE = "{Strings.UPPER_CUTOFF_TITLE}";
+    }
+}
