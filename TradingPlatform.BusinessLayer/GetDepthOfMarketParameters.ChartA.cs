@@ -22,6 +22,7 @@ namespace TradingPlatform.BusinessLayer
         // the DOM surface's book provider (h/domsurface): grouped by a price step, or by a step of ticks (CustomTickSize is the step in price either way)
         PriceBased,
         TickBased,
+        ByPrice = PriceBased, // 046's order flow surface renderer
     }
 
     public partial class DepthOfMarket

@@ -1,11 +1,12 @@
 namespace ChartPanel.PowerTrades
 {
-    using ChartPanel.MarketDepth;
+    // using ChartPanel.MarketDepth; (no such namespace in the repository; nothing of it is used here)
     using System;
     using System.Collections.Generic;
     using System.Drawing;
     using System.Linq;
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers;
     using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;

@@ -1,6 +1,6 @@
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
-using Color = TradingPlatform.BusinessLayer.Utils.Color;
+// using Color = TradingPlatform.BusinessLayer.Utils.Color; (unused here; no such type)
 
 namespace ChartPanel.AdditionalScreens.OrderFlowSurfaceScreen
 {

@@ -53,5 +53,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         TextButton = Button, // a button with a text or a glyph (the strategies manager's row buttons, h/stratmgr)
         GlyphButton = Button, // 046's backtest results table: a button drawn as its glyph
         TradingNumeric = NumericSpinner, // the forward curve's custom price cell (h/fwd)
+        HistogramInTextControl = Histogram, // 046's market depth table: a histogram drawn in the cell behind its text (h/domsurface)
     }
 }

@@ -7,6 +7,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
     {
         Monochrome,
         Bichrome,
-        Heatmap
+        Heatmap,
+        // 046's order flow surface renderer: a two-colour mode drawn fully opaque (no setting offers it; h/domsurface)
+        BichromeYellowPink,
     }
 }

@@ -6,6 +6,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
     public enum TradesOrderTalveZosSizeMode
     {
         Auto,
-        Custom
+        Custom,
+        Automatically = Auto, // 046's DOM surface quick settings' name (h/domsurface)
     }
 }

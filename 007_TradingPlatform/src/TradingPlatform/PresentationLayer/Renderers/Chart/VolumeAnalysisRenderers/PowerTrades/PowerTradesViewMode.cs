@@ -20,6 +20,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
         /// None has value 3, so a default-initialized mode is Full.
         /// </summary>
         [Description("None")]
-        None
+        None,
+
+        // 046's power trades table panel's names (h/domsurface): both tables, the depth table only, the power trades table only
+        Both = Full,
+        DepthOnly = MarketDepth,
+        PowerTradesOnly = TableResult,
     }
 }
