@@ -14,7 +14,7 @@ namespace ChartPanel.PowerTrades
     using TradingPlatform.PresentationLayer.Renderers.Table;
 
     /// <inheritdoc cref="ChartPanel.PowerTrades.IPowerTradesPlugin"/>
-    public class PowerTradesTablePanel : TablePlugin, IEmbeddedChartPlugin, IPowerTradesPlugin
+    public partial class PowerTradesTablePanel : TablePlugin, IEmbeddedChartPlugin, IPowerTradesPlugin
     {
         /// <summary>
         /// A ratio of 1 gives the power trades table and the depth table equal heights.
