@@ -183,4 +183,29 @@ public class DomSurfaceChartTests
             connection.Disconnect();
         }
     }
+
+    // The chart's quick settings screen, opened through its PluginInfo on the chart's settings and model: its custom
+    // step box puts the shown step (1 while the chart has none) on the chart, and its settings button asks the chart panel
+    // for the settings screen.
+    [Fact]
+    public void Quick_settings_screen_sets_the_charts_custom_step_and_asks_for_the_settings_screen()
+    {
+        var chart = NewChart();
+        int asked = 0;
+        var screen = PanelTests.Open<ChartPanel.AdditionalScreens.OrderFlowSurfaceScreen.DomSurfaceQuickSettingsScreen>("DomSurfaceQuickSettingsScreen", new PluginParameters
+        {
+            { "PARAMETER", new DomSurfaceSettings() },
+            { "PARAMETER2", (Action<string, ICustomizable>)((group, settings) => asked++) },
+            { "PARAMETER3", chart.Model },
+        });
+        var browser = (Headless)(object)screen.Window.Browser;
+        Assert.False(chart.Model.UseCustomTickSize);
+
+        Headless.Raise(screen.Window.Browser, browser.Handlers.Keys.Single(k => k.Id.StartsWith("autocustomstep") && k.Event == "change").Id, "change", true);
+        Headless.Raise(screen.Window.Browser, browser.Handlers.Keys.First(k => k.Id.StartsWith("settings")).Id);
+
+        Assert.True(chart.Model.UseCustomTickSize);
+        Assert.Equal(1, chart.Model.CustomTickSize);
+        Assert.Equal(1, asked);
+    }
 }
