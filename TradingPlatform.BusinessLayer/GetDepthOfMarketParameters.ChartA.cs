@@ -19,6 +19,10 @@ namespace TradingPlatform.BusinessLayer
     {
         None,
         ByPriceLVL = None,
+        // the DOM surface's book provider (h/domsurface): grouped by a price step, or by a step of ticks (CustomTickSize is the step in price either way)
+        PriceBased,
+        TickBased,
+        ByPrice = PriceBased, // 046's order flow surface renderer
     }
 
     public partial class DepthOfMarket

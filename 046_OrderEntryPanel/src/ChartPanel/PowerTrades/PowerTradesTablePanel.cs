@@ -1,11 +1,12 @@
 namespace ChartPanel.PowerTrades
 {
-    using ChartPanel.MarketDepth;
+    // using ChartPanel.MarketDepth; (no such namespace in the repository; nothing of it is used here)
     using System;
     using System.Collections.Generic;
     using System.Drawing;
     using System.Linq;
     using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers;
     using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
@@ -13,7 +14,7 @@ namespace ChartPanel.PowerTrades
     using TradingPlatform.PresentationLayer.Renderers.Table;
 
     /// <inheritdoc cref="ChartPanel.PowerTrades.IPowerTradesPlugin"/>
-    public class PowerTradesTablePanel : TablePlugin, IEmbeddedChartPlugin, IPowerTradesPlugin
+    public partial class PowerTradesTablePanel : TablePlugin, IEmbeddedChartPlugin, IPowerTradesPlugin
     {
         /// <summary>
         /// A ratio of 1 gives the power trades table and the depth table equal heights.
