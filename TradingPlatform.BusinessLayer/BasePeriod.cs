@@ -17,4 +17,6 @@ public enum BasePeriod
     Custom = 102,
     // the TPO chart's separators (h/chartBE): the bound below which a profile period shows session separators
     Min4 = 103,
+    // 046's time frame screen (h/chartpanel): the unit below a second; below Second in order, as its callers compare
+    Millisecond = -1,
 }

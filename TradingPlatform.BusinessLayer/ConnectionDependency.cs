@@ -36,6 +36,7 @@ public enum ConnectionDependencyBehavior
     AllCases = NonNull, // risk: the risk panel's name (its assignments' connections, every state change)
     /// <summary>Depends on the listed connections, any of them (046's backtest panel: its symbols' connections).</summary>
     OneOrMore = NonNull,
+    DetachFromAll = NonNull, // 046's chart panel: its symbols' and their history symbols' connections (h/chartpanel)
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

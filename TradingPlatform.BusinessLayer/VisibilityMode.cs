@@ -76,4 +76,11 @@ public enum VisibilityMode
     // 046's bind panel (h/bind): its children's relative margins, kept in settings, not shown
     Debug = HiddenInGUI,
     UserModeOnly = Visible, // 046's option analytics panel (h/optmain): its settings shown to the user
+    // 046's chart panel (h/chartpanel): its saved layout and embedded panels' ids, kept in settings, not shown; the
+    // embedded order entry's items shown always; its general settings kept, not shown; the time frame screen's
+    // settings shown in its columns
+    OnlyForRestore = HiddenInGUI,
+    Always = Visible,
+    Writable = HiddenInGUI,
+    Full = Visible,
 }

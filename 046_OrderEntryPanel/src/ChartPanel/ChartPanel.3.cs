@@ -270,7 +270,7 @@ namespace ChartPanel
         {
             switch (item.ItemType)
             {
-                case ModelDataType.Adjustment:
+                case ModelDataType.Aggregation: // chartpanel: Adjustment in the file; the model raises Aggregation
                     UpdateTFControllerValue();
                     UpdateTitle();
                     ClearTimeSales();
@@ -285,7 +285,7 @@ namespace ChartPanel
                 case ModelDataType.ChartDrawingType:
                     PopulateStyle();
                     break;
-                case ModelDataType.SymbolDuplicate:
+                case ModelDataType.Symbol: // chartpanel: SymbolDuplicate in the file; the model raises Symbol
                     UpdateTitle();
                     ClearTimeSales();
                     ClearPowerTradesPanel(-1);

@@ -145,7 +145,7 @@ namespace ChartPanel
 					this.oePlugin.Window.Layout.HorizontalAlignment = NativeHorizontalAlignment.Center;
 					this.oePlugin.Window.Layout.VerticalAlignment = NativeVerticalAlignment.Bottom;
 					this.oePlugin.Window.Layout.Visible = this.IsOeVisible;
-					oePlugin.HeaderVisible = false;
+					((Plugin)oePlugin).HeaderVisible = false; // chartpanel: HeaderVisible is the Plugin's
 
 					// Runs the "noFocus" script in the embedded browser so the order entry panel
 					// does not take keyboard focus away from the chart.

@@ -29,9 +29,12 @@ using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
 using Chart = TradingPlatform.PresentationLayer.Renderers.Chart.Chart;
 using Quote = TradingPlatform.BusinessLayer.Quote;
+// chartpanel: aliases of native controls no file holds and nothing here uses (CHARTPANEL_NATIVE_CONTROLS is not defined)
+#if CHARTPANEL_NATIVE_CONTROLS
 using SplitContainer = TradingPlatform.PresentationLayer.Plugins.NativeControl.SplitContainer;
 using TabControl = TradingPlatform.PresentationLayer.Plugins.NativeControl.TabControl;
 using TabPage = TradingPlatform.PresentationLayer.Plugins.NativeControl.TabPage;
+#endif
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingPlatform.PresentationLayer.Renderers.Toolbar.ToolItems;
 using TradingPlatform.PresentationLayer.TimeSales;
@@ -40,7 +43,10 @@ using TradingPlatform.BusinessLayer.Feed;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.Screener.Service.Grpc.Server.Search;
 using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
+// chartpanel: as above
+#if CHARTPANEL_NATIVE_CONTROLS
 using Control = TradingPlatform.PresentationLayer.Plugins.NativeControl.Control;
+#endif
 
 namespace ChartPanel
 {
@@ -79,6 +85,8 @@ namespace ChartPanel
 
         #region Protected fields
 
+        // chartpanel: ChartPanel.5.cs holds the fuller copy of this member; this one is not built (CHARTPANEL_SECOND_COPY is not defined)
+#if CHARTPANEL_SECOND_COPY
         public override IList<SettingItem> Settings
         {
             get => base.Settings;
@@ -98,8 +106,12 @@ namespace ChartPanel
             }
         }
 
+#endif
+        // chartpanel: ChartPanel.8.cs holds these members too; this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
+#if CHARTPANEL_SECOND_COPY
         private IPlugin TimeSalesPanel { get; set; }
         private IPlugin PowerTradesPanel { get; set; }
+#endif
 
         protected SidebarManager sidebarManager;
 
@@ -174,7 +186,10 @@ namespace ChartPanel
 
         private TimeZone previousTimeZone;
 
+        // chartpanel: ChartPanel.9.cs holds these fields (set true); this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
+#if CHARTPANEL_SECOND_COPY
         private bool showSideBar, showToolbar;
+#endif
 
         #endregion Private fields
 
@@ -186,12 +201,15 @@ namespace ChartPanel
         /// <summary>
         /// Only the chart model settings are saved per symbol.
         /// </summary>
+        // chartpanel: ChartPanel.9.cs holds the fuller copies of these members; these are not built (CHARTPANEL_SECOND_COPY is not defined)
+#if CHARTPANEL_SECOND_COPY
         public override IList<SettingItem> SettingsForSymbol => new List<SettingItem>
         {
             chart.Model.GetSettings(),
         };
 
         protected virtual Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCacheActive { get; } = new();
+#endif
         #endregion Plugin overridden
 
         #region ManualyCreatedEntry
@@ -355,7 +373,7 @@ namespace ChartPanel
 
             this.PublishLinking(LinkingScope.Symbol, CurrentSymbol);
 
-            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.SymbolChanged), symbol);
+            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Symbol), symbol); // chartpanel: SymbolChanged in the file; the controller sets the symbol on Symbol
 
             if (this.oePlugin is ICurrentSymbol iCurrentSymbol)
                 iCurrentSymbol.CurrentSymbol = symbolController.CurrentSymbol;

@@ -328,7 +328,7 @@ namespace ChartPanel
 			// Created first and added afterwards. The result is the same as the inline pattern
 			// used for the other buttons.
 			PowerTradesButton = CreateButton(
-				new SetPowerTradesVisibilityChartCommand(chart, VisibilityValueType.Active),
+				new SetPowerTradesVisibilityChartCommand(chart, TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades.PowerTradesType.Buy_Imbalance.GetHashCode()), // chartpanel: VisibilityValueType.Active in the file; the button reads only IsActive (the renderer shown), as PowerTradesSettingsManager does
 				this.OnPowerTradesButtonClick,
 				contentType: ToolBarRendererButtonItemContentType.ImageOnly);
 			this.ToolBarRenderer.AddItem(PowerTradesButton);
@@ -461,7 +461,7 @@ namespace ChartPanel
 				{
 					var vipAnalysisLine = chart.ToolsRenderer.AllTools.FirstOrDefault(t => t is VIPAnalysisLineToolView) as VIPAnalysisLineToolView;
 					// The dot blinks only when a loading task was started and is still running.
-					if (vipAnalysisLine != null && vipAnalysisLine.dataCacheTool.LoadingTaskInProcess && vipAnalysisLine.dataCacheTool.LoadingTaskWasInitiazed)
+					if (vipAnalysisLine != null && ((POCLineDataCacheTool)vipAnalysisLine.dataCacheTool).LoadingTaskInProcess && ((POCLineDataCacheTool)vipAnalysisLine.dataCacheTool).LoadingTaskWasInitiazed)
 					{
 						this.VIPAnalysisButton.Glyph = this.invertTick ? null : DOT_GLYPH_CODE;
 						this.VIPAnalysisButton.FontBrushActive = warningBrush;

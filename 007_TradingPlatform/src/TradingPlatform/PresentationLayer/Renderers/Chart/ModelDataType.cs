@@ -18,6 +18,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         TimeZone,
         CustomTickSize,
         CustomSession,
-        ResetOnSessionBoundary
+        ResetOnSessionBoundary,
+        // 046's chart panel (h/chartpanel): items its model-change handler also lists; the model raises none of them
+        ChartDrawingType = 100,
+        SymbolShift,
+        Data,
+        Percent,
+        WatermarkCanvas,
+        WatermarkInScreenshot,
+        Background,
+        ScreenshotConfig,
+        HideDataWhenRefreshChart
     }
 }

@@ -33,6 +33,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
         /// <summary>
         /// MoveStopLimitLimitPrice is last at 21.
         /// </summary>
-        MoveStopLimitLimitPrice
+        MoveStopLimitLimitPrice,
+        // 046's chart panel (h/chartpanel): open the chart's context menu (ChartVisualTrading)
+        ContextMenu = 100
     }
 }
