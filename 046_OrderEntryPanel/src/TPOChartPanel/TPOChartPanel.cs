@@ -12,7 +12,13 @@ using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Controller;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
+// chartpanel: Resources is a class in 007, not a namespace, and nothing here takes a type from it (TPO_RESOURCES_NAMESPACE is not defined)
+#if TPO_RESOURCES_NAMESPACE
 using TradingPlatform.PresentationLayer.Plugins.Resources;
+#endif
+using TradingPlatform.PresentationLayer.Plugins.Hotkeys; // chartpanel: Hotkey
+using ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen; // chartpanel: the quick settings screen's parameters
+using TPOChartQuickSettingsScreen = ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen; // chartpanel: its namespace, as the file names it
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Scopes;
 using TradingPlatform.PresentationLayer.Renderers;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
@@ -180,7 +186,8 @@ namespace TPOChartPanel
                 this.chart.EndofBarRenderer.Visible = false;
 
             // Setting the drawing type to None hides the standard drawing manager on this panel.
-            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Type), ChartDrawingType.None);//Hide standard drawing manager
+            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Style), ChartDrawingType.None); // chartpanel: Type in the file; the controller sets the drawing type on Style
+            //Hide standard drawing manager
 
             // The history aggregation range comes from the TPO history range, so loaded data
             // matches what the TPO settings ask for.
@@ -203,7 +210,7 @@ namespace TPOChartPanel
             this.quickSettingsAggregationButtonItem = new ToolBarRendererButtonItem
             {
                 ContentType = ToolBarRendererButtonItemContentType.Text,
-                Font = Fonts.UbuntuBold10,
+                Font = Resources.Fonts.UbuntuBold10, // chartpanel: the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,
@@ -215,7 +222,7 @@ namespace TPOChartPanel
             this.quickSettingsStyleButtonItem = new ToolBarRendererButtonItem()
             {
                 ContentType = ToolBarRendererButtonItemContentType.Text,
-                Font = Fonts.UbuntuBold10,
+                Font = Resources.Fonts.UbuntuBold10, // chartpanel: the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,
@@ -227,7 +234,7 @@ namespace TPOChartPanel
             this.quickSettingsVolumeAnalysisButtonItem = new ToolBarRendererButtonItem()
             {
                 ContentType = ToolBarRendererButtonItemContentType.Glyph,
-                Font = Fonts.UbuntuBold10,
+                Font = Resources.Fonts.UbuntuBold10, // chartpanel: the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,
@@ -340,7 +347,7 @@ namespace TPOChartPanel
                 {
                     var tpoCashItemGroup = value.GetItemByName("TPOCashItemGroup") as SettingItemGroup;
                     if (tpoCashItemGroup != null && tpoCashItemGroup.Value is System.Collections.Generic.List<SettingItem> tpoCashItemGroupItems)
-                        this.TPOChart.CashItem.Settings = tpoCashItemGroupItems;
+                        ((TPOChartCasheItem)this.TPOChart.CashItem).Settings = tpoCashItemGroupItems;
                 }
                 catch (Exception ex)
                 {
@@ -394,7 +401,7 @@ namespace TPOChartPanel
                 // the settings are still returned.
                 try
                 {
-                    var tpoCashItemGroup = new SettingItemGroup("TPOCashItemGroup", this.TPOChart.CashItem.Settings);
+                    var tpoCashItemGroup = new SettingItemGroup("TPOCashItemGroup", ((TPOChartCasheItem)this.TPOChart.CashItem).Settings);
                     settings.Add(tpoCashItemGroup);
                 }
                 catch (Exception ex)

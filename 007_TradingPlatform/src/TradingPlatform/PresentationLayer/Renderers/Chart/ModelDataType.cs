@@ -28,6 +28,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         WatermarkInScreenshot,
         Background,
         ScreenshotConfig,
-        HideDataWhenRefreshChart
+        HideDataWhenRefreshChart,
+        // 046's TPO chart panel (h/chartpanel): the history range type it passes at start; the controller applies none
+        // (the TPO chart applies its range from its own settings)
+        HistoryAggregationRange
     }
 }

@@ -8,6 +8,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         None,
         Final,
         Migrating,
-        FinalMigrating
+        FinalMigrating,
+        // 046's TPO "Show POC" hotkey (h/chartpanel): it toggles between the POC shown (poc) and the price only (price)
+        poc = Final,
+        price = None
     }
 }
