@@ -1,0 +1,119 @@
+using System.Reflection;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Renderers.Chart;
+
+namespace Panels.Tests;
+
+/// <summary>The chart panels' market: minute bars (or bars of the requested period) for any range; each request's
+/// aggregation is kept.</summary>
+public class ChartPanelTestVendor : Vendor
+{
+    public const string VENDOR_NAME = "Panels chart vendor";
+    public static readonly List<HistoryAggregation> Requests = new();
+
+    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
+
+    public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters request)
+    {
+        lock (Requests)
+            Requests.Add(request.Aggregation);
+        long step = ((request.Aggregation as HistoryAggregationTime)?.Period ?? Period.MIN1).Duration.Ticks;
+        var to = request.ToTime == default || request.ToTime > DateTime.UtcNow ? DateTime.UtcNow : request.ToTime;
+        var from = request.FromTime < to.AddDays(-3) ? to.AddDays(-3) : request.FromTime;
+        var bars = new List<IHistoryItem>();
+        for (long n = from.Ticks / step + 1; n * step < to.Ticks; n++)
+            bars.Add(new HistoryItemBar { TicksLeft = n * step, Open = 100, High = 101, Low = 99, Close = 100 + n % 7 * 0.1, Volume = 1 });
+        return bars;
+    }
+
+    public static Symbol Symbol(string id)
+    {
+        _ = TestMarket.Connection;
+        var connection = Core.Instance.Connections.Connected.FirstOrDefault(c => c.VendorName == VENDOR_NAME);
+        if (connection == null)
+        {
+            connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+            { Name = "chart", VendorName = VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+            connection.Connect();
+        }
+        ((ChartPanelTestVendor)connection.Vendor).PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.01, HistoryType = HistoryType.Last });
+        return connection.BusinessObjects.GetSymbol(id);
+    }
+}
+
+// 046's ChartPanel class (h/chartpanel, wave 3), opened as the host opens it on a headless window.
+public class ChartPanelClassTests
+{
+    /// <summary>Forwards to the installed host; its branding names the application (the chart's styles read it).</summary>
+    public class BrandedApplication : DispatchProxy
+    {
+        public IApplication Inner;
+
+        public class Branding : DispatchProxy
+        {
+            protected override object Invoke(MethodInfo targetMethod, object[] args)
+                => targetMethod.ReturnType == typeof(string) ? "Panels tests" : null;
+        }
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+        {
+            if (targetMethod.Name == "get_BrandingInformation")
+                return DispatchProxy.Create<IBrandingInformation, Branding>();
+            try { return targetMethod.Invoke(this.Inner, args); }
+            catch (TargetInvocationException e) { throw e.InnerException!; }
+        }
+    }
+
+    /// <summary>Runs the test with the branded host installed, then puts the host back.</summary>
+    internal static void Branded(Action test)
+    {
+        var inner = Headless.InstallApplication();
+        var host = DispatchProxy.Create<IApplication, BrandedApplication>();
+        ((BrandedApplication)(object)host).Inner = inner;
+        var instance = typeof(Application).GetProperty(nameof(Application.Instance))!;
+        instance.SetValue(null, host);
+        try { test(); }
+        finally { instance.SetValue(null, inner); }
+    }
+
+    internal static T OpenChart<T>(string name, Symbol symbol) where T : Plugin
+    {
+        // a first chart made as the volume-analysis tests make it: the fonts, the host's empty alerts list
+        var application = Application.Instance;
+        typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null);
+        typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, application);
+        var panel = Assert.IsType<T>(PanelTests.FindPanels()[name].CreatePlugin());
+        panel.Window = DispatchProxy.Create<INativeWindow, VolumeAnalysisAndObjectManagerTests.EnumerableHeadless>();
+        panel.Initialize();
+        panel.Populate(new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, symbol } });
+        return panel;
+    }
+
+    internal static ChartCashItemSeries Loaded(Chart chart, Func<ChartCashItemSeries, bool> done)
+    {
+        for (int i = 0; i < 200; i++)
+        {
+            if (chart.MainCashItemSeries is { } series && done(series))
+                return series;
+            Thread.Sleep(50);
+        }
+        throw new TimeoutException($"history not shown: requests {ChartPanelTestVendor.Requests.Count}, symbol {chart.Model.Symbol}, series {chart.MainCashItemSeries}, count {chart.MainCashItemSeries?.HistoricalDataCount}, range {chart.Model.Range?.From}..{chart.Model.Range?.To} agg {chart.Model.Aggregation}");
+    }
+
+    // The panel opens through its PluginInfo on a symbol of the test vendor: its chart loads the symbol's minute bars.
+    [Fact]
+    public void The_chart_panel_shows_the_symbols_history_bars() => Branded(() =>
+    {
+        var symbol = ChartPanelTestVendor.Symbol("CHP1");
+        var panel = OpenChart<ChartPanel.ChartPanel>("ChartPanel", symbol);
+        var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
+
+        var series = Loaded(chart, s => s.HistoricalDataCount > 0);
+
+        Assert.Same(symbol, panel.CurrentSymbol);
+        Assert.Equal(Period.MIN1, panel.CurrentHistoryAggregation.GetPeriod);
+        Assert.Equal(100, series.CashItem[0, PriceType.Open]);
+    });
+}
