@@ -11,16 +11,18 @@ namespace Panels.Tests;
 public class ChartPanelTestVendor : Vendor
 {
     public const string VENDOR_NAME = "Panels chart vendor";
-    public static readonly List<HistoryAggregation> Requests = new();
+    public static readonly List<(string SymbolId, HistoryAggregation Aggregation)> Requests = new();
 
     public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
 
     public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters request)
     {
         lock (Requests)
-            Requests.Add(request.Aggregation);
-        long step = ((request.Aggregation as HistoryAggregationTime)?.Period ?? Period.MIN1).Duration.Ticks;
+            Requests.Add((request.SymbolId, request.Aggregation));
         var to = request.ToTime == default || request.ToTime > DateTime.UtcNow ? DateTime.UtcNow : request.ToTime;
+        if (request.Aggregation is HistoryAggregationTick)
+            return Enumerable.Range(1, 50).Select(i => (IHistoryItem)new HistoryItemLast { TicksLeft = to.AddSeconds(-i).Ticks, Price = 100 + i * 0.01, Volume = 1 }).Reverse().ToList();
+        long step = ((request.Aggregation as HistoryAggregationTime)?.Period ?? Period.MIN1).Duration.Ticks;
         var from = request.FromTime < to.AddDays(-3) ? to.AddDays(-3) : request.FromTime;
         var bars = new List<IHistoryItem>();
         for (long n = from.Ticks / step + 1; n * step < to.Ticks; n++)
@@ -115,5 +117,29 @@ public class ChartPanelClassTests
         Assert.Same(symbol, panel.CurrentSymbol);
         Assert.Equal(Period.MIN1, panel.CurrentHistoryAggregation.GetPeriod);
         Assert.Equal(100, series.CashItem[0, PriceType.Open]);
+    });
+
+    // The toolbar's time frame button opens the time frame screen on the chart's aggregation; picking "Tick" there and
+    // applying reloads the chart's history as ticks.
+    [Fact]
+    public void Applying_another_time_frame_in_the_time_frame_screen_reloads_the_history() => Branded(() =>
+    {
+        var symbol = ChartPanelTestVendor.Symbol("CHP2");
+        var panel = OpenChart<ChartPanel.ChartPanel>("ChartPanel", symbol);
+        var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
+        Loaded(chart, s => s.HistoricalDataCount > 0);
+
+        var open = CustomSessionsManagerTests.Opened(() => typeof(ChartPanel.ChartPanel).GetMethod("TfController_Click", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, new object[] { null }));
+        Assert.Equal("TimeFrameScreen", open.Name);
+        var screen = PanelTests.Open<ChartPanel.AdditionalScreens.TimeFrameScreen>(open.Name, open.Parameters);
+        var types = CustomSessionsManagerTests.Get<TradingPlatform.PresentationLayer.Plugins.ViewControllers.DropDownViewController>(screen, "typeController");
+        Assert.Equal("Time", types.SelectedItem.Title);
+        types.Items.Single(i => i.Title == "Tick").Action();
+        Headless.Raise(screen.Window.Browser, "applytext");
+
+        Assert.IsType<HistoryAggregationTick>(panel.CurrentHistoryAggregation);
+        Loaded(chart, s => s.CashItem?.historicalData?.Aggregation is HistoryAggregationTick && s.HistoricalDataCount > 0);
+        lock (ChartPanelTestVendor.Requests)
+            Assert.Contains(ChartPanelTestVendor.Requests, r => r.SymbolId == symbol.Id && r.Aggregation is HistoryAggregationTick);
     });
 }
