@@ -142,4 +142,18 @@ public class ChartPanelClassTests
         lock (ChartPanelTestVendor.Requests)
             Assert.Contains(ChartPanelTestVendor.Requests, r => r.SymbolId == symbol.Id && r.Aggregation is HistoryAggregationTick);
     });
+
+    // The TPO chart panel (a ChartPanel on 007's TPO chart) opens the same way and its chart loads the symbol's history.
+    [Fact]
+    public void The_TPO_chart_panel_shows_the_symbols_history() => Branded(() =>
+    {
+        var symbol = ChartPanelTestVendor.Symbol("TPO1");
+        var panel = OpenChart<TPOChartPanel.TPOChartPanel>("TPOChartPanel", symbol);
+
+        Loaded(panel.TPOChart, s => s.HistoricalDataCount > 0);
+
+        Assert.Same(symbol, panel.TPOChart.Model.Symbol);
+        lock (ChartPanelTestVendor.Requests)
+            Assert.Contains(ChartPanelTestVendor.Requests, r => r.SymbolId == symbol.Id);
+    });
 }
