@@ -156,4 +156,21 @@ public class ChartPanelClassTests
         lock (ChartPanelTestVendor.Requests)
             Assert.Contains(ChartPanelTestVendor.Requests, r => r.SymbolId == symbol.Id);
     });
+
+    // Another symbol picked on an open chart: the old symbol's chart settings are kept in the per-symbol cache and the
+    // chart loads the new symbol's bars (the cache was never made, so the change failed before the chart was told).
+    [Fact]
+    public void Changing_the_symbol_of_an_open_chart_loads_the_new_symbols_bars() => Branded(() =>
+    {
+        var first = ChartPanelTestVendor.Symbol("CHP3");
+        var second = ChartPanelTestVendor.Symbol("CHP4");
+        var panel = OpenChart<ChartPanel.ChartPanel>("ChartPanel", first);
+        var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
+        Loaded(chart, s => s.HistoricalDataCount > 0);
+
+        panel.CurrentSymbol = second;
+
+        Assert.Same(second, chart.Model.Symbol);
+        Loaded(chart, s => s.CashItem?.historicalData?.Symbol == second && s.HistoricalDataCount > 0);
+    });
 }

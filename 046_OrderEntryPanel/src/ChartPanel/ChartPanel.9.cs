@@ -205,7 +205,7 @@ namespace ChartPanel
 			}
 		}
 
-		public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; }
+		public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // chartpanel: nothing made the cache, so a symbol change failed
 
 		protected virtual Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCacheActive
 		{

@@ -87,7 +87,7 @@ namespace TPOChartPanel
         }
         public static CustomHotkeysContainer CustomHotkeysContainer { get; set; }
         public static System.Collections.Generic.List<Hotkey> Hotkeys { get; }
-        public static System.Collections.Generic.Dictionary<Symbol, System.Collections.Generic.IList<SettingItem>> SettingsForSymbolCache { get; set; }
+        public static System.Collections.Generic.Dictionary<Symbol, System.Collections.Generic.IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // chartpanel: as ChartPanel's
 
         private static bool ShowConfirmationOnClosePanel { get; set; }
 
