@@ -173,4 +173,44 @@ public class ChartPanelClassTests
         Assert.Same(second, chart.Model.Symbol);
         Loaded(chart, s => s.CashItem?.historicalData?.Symbol == second && s.HistoricalDataCount > 0);
     });
+
+    // A favourite time frame (5-minute bars, as the host restores the screen's favourites) clicked in the time frame
+    // screen and applied reloads the chart with 5-minute bars (the time aggregation had no period setting, so every
+    // restored favourite or chart came back as 1 minute).
+    [Fact]
+    public void A_favourite_five_minute_time_frame_applied_in_the_screen_reloads_five_minute_bars() => Branded(() =>
+    {
+        var before = ChartPanel.AdditionalScreens.TimeFrameScreen.GeneralSettings;
+        try
+        {
+            ChartPanel.AdditionalScreens.TimeFrameScreen.GeneralSettings = new List<SettingItem>
+            {
+                new SettingItemBoolean("ShowSettings", true),
+                new SettingItemGroup(nameof(HistoryAggregationTime), new List<SettingItem>
+                {
+                    new SettingItemPeriod("Period", Period.MIN5),
+                    new SettingItemRangeSelector("DefaultRange", new DateTimeRange(new Period(BasePeriod.Day, 3))),
+                }),
+            };
+            var symbol = ChartPanelTestVendor.Symbol("CHP5");
+            var panel = OpenChart<ChartPanel.ChartPanel>("ChartPanel", symbol);
+            var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
+            Loaded(chart, s => s.HistoricalDataCount > 0);
+
+            var open = CustomSessionsManagerTests.Opened(() => typeof(ChartPanel.ChartPanel).GetMethod("TfController_Click", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, new object[] { null }));
+            var screen = PanelTests.Open<ChartPanel.AdditionalScreens.TimeFrameScreen>(open.Name, open.Parameters);
+            var favourite = ((Headless)(object)screen.Window.Browser).Handlers.Keys.Single(k => k.Event == "onclick");
+            Headless.Raise(screen.Window.Browser, favourite.Id, "onclick");
+            Headless.Raise(screen.Window.Browser, "applytext");
+
+            Assert.Equal(Period.MIN5, panel.CurrentHistoryAggregation.GetPeriod);
+            Loaded(chart, s => s.CashItem?.historicalData?.Aggregation?.GetPeriod == Period.MIN5 && s.HistoricalDataCount > 0);
+            lock (ChartPanelTestVendor.Requests)
+                Assert.Contains(ChartPanelTestVendor.Requests, r => r.SymbolId == symbol.Id && r.Aggregation.GetPeriod == Period.MIN5);
+        }
+        finally
+        {
+            ChartPanel.AdditionalScreens.TimeFrameScreen.GeneralSettings = before;
+        }
+    });
 }
