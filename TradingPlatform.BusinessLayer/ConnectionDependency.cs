@@ -38,6 +38,7 @@ public enum ConnectionDependencyBehavior
     OneOrMore = NonNull,
     /// <summary>Independent of the listed connections (046's option watchlist: its paper legs' connections).</summary>
     ExcludeConnections = 20,
+    DetachFromAll = NonNull, // 046's chart panel: its symbols' and their history symbols' connections (h/chartpanel)
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -18,6 +18,19 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         TimeZone,
         CustomTickSize,
         CustomSession,
-        ResetOnSessionBoundary
+        ResetOnSessionBoundary,
+        // 046's chart panel (h/chartpanel): items its model-change handler also lists; the model raises none of them
+        ChartDrawingType = 100,
+        SymbolShift,
+        Data,
+        Percent,
+        WatermarkCanvas,
+        WatermarkInScreenshot,
+        Background,
+        ScreenshotConfig,
+        HideDataWhenRefreshChart,
+        // 046's TPO chart panel (h/chartpanel): the history range type it passes at start; the controller applies none
+        // (the TPO chart applies its range from its own settings)
+        HistoryAggregationRange
     }
 }
