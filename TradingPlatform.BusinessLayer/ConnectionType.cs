@@ -25,4 +25,6 @@ public enum ConnectionType
     GenericBacktesting = 108,
     // a connection opening a saved backtest result (046's backtest panel, h/backtest)
     Backtester = 109,
+    // 007's data latency observer (h/chartrest): a connection to the live market (a broker's); the others count as simulated
+    RealTime = Broker,
 }

@@ -7,4 +7,6 @@ public enum MultipleRelationCondition
     Or,
     // 007's simulation controls' name (h/sim)
     All = And,
+    // 007's P&L plate style (h/chartrest)
+    AND = And,
 }

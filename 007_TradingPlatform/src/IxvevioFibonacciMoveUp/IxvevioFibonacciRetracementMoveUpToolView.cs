@@ -217,7 +217,7 @@ namespace IxvevioFibonacciMoveUp
 
             nativeContextMenu.Items.Add(new NativeMenuItem()
             {
-                Text = Strings.ShowAllBaseLevels(),
+                Text = Strings.ShowAllBaseLevels,
                 Enabled = (dataCacheTool as IxvevioFibonacciRetracementMoveUpDataCacheTool).levelsOptions.Count(o => !(o as IxvevioFibonacciLevelOptions).ShowBaseLevel) > 0,
                 Action = (NativeMenuItem item) => (dataCacheTool as IxvevioFibonacciRetracementMoveUpDataCacheTool).levelsOptions.ToList().ForEach(o =>
                 {
@@ -227,7 +227,7 @@ namespace IxvevioFibonacciMoveUp
 
             nativeContextMenu.Items.Add(new NativeMenuItem()
             {
-                Text = Strings.HideAllBaseLevels(),
+                Text = Strings.HideAllBaseLevels,
                 Enabled = (dataCacheTool as IxvevioFibonacciRetracementMoveUpDataCacheTool).levelsOptions.Count(o => (o as IxvevioFibonacciLevelOptions).ShowBaseLevel) > 0,
                 Action = (NativeMenuItem item) => (dataCacheTool as IxvevioFibonacciRetracementMoveUpDataCacheTool).levelsOptions.ToList().ForEach(o =>
                 {

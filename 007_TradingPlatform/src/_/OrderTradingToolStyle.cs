@@ -200,7 +200,7 @@ namespace 냣
 
                 // Every key is optional. A missing key, or a value of the wrong type, leaves the
                 // current value as it is, so partial settings apply cleanly.
-                IDictionary<string, SettingItem> holder = new TradingPlatform.BusinessLayer.SettingsHolder(value);
+                IDictionary<string, SettingItem> holder = (Dictionary<string, SettingItem>)new TradingPlatform.BusinessLayer.SettingsHolder(value);
                 if (holder.TryGetValue(UniqueId + g.qf.낙납(), out var item))
                     IsMovedByLine = item.GetValue<bool>();
                 if (holder.TryGetValue(UniqueId + g.qf.낙냂(), out item))

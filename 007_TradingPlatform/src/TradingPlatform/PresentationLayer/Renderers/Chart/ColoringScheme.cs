@@ -6,6 +6,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum ColoringScheme
     {
         Side,
-        PnL
+        PnL,
+        // the P&L plate style's name (h/chartrest): coloured by profitability
+        Profitability = PnL,
     }
 }

@@ -403,6 +403,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.FibonacciPriceExtension:
           toolView = (ToolView) new FibonacciPriceExtensionToolView(dataCacheTool);
           break;
+        // the tool's own type (h/chartrest: the view was made only for FibonacciPriceExtensionIxvevio, which no tool has)
+        case DrawingType.IxvevioFibonacciPriceExtension:
         case DrawingType.FibonacciPriceExtensionIxvevio:
           toolView = (ToolView) new IxvevioFibonacciPriceExtensionToolView(dataCacheTool);
           break;
@@ -532,6 +534,13 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
           break;
         case DrawingType.Arc3P:
           toolView = (ToolView) new ArcToolView(dataCacheTool);
+          break;
+        // the retracement move up/down tools the tool factory makes (h/chartrest: they had no view)
+        case DrawingType.IxvevioFibonacciRetracementMoveUp:
+          toolView = (ToolView) new IxvevioFibonacciMoveUp.IxvevioFibonacciRetracementMoveUpToolView(dataCacheTool);
+          break;
+        case DrawingType.IxvevioFibonacciRetracementMoveDown:
+          toolView = (ToolView) new IxvevioFibonacciMoveDown.IxvevioFibonacciRetracementMoveDownToolView(dataCacheTool);
           break;
         case DrawingType.NONE:
           throw new NotSupportedException("NONE ToolView type is not supported");

@@ -12,5 +12,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Always = Visible,
         LeftEntry,
         Volume,
+        // the order tool style's selector names (h/chartrest)
+        always = Visible,
+        onlyOnHover = VisibleOnHover,
+        never = Hidden,
     }
 }
