@@ -128,6 +128,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.ABCPattern => new ABCPatternDataCacheTool(),
                 DrawingType.ButterflyGartley => new ButterflyGartleyDataCacheTool(),
                 DrawingType.ProfileFixedRange => new CustomProfileDataCacheTool(),
+                DrawingType.VolumeProfileSimple => new CustomProfileDataCacheTool(), // the tool's own Type (h/chartrest: a saved fixed-range profile was not made again)
                 DrawingType.HistoricalVolatility => new HistoricalVolatilityDataCacheTool(),
                 DrawingType.VolumeProfile => new VolumeProfileDataCacheTool(),
                 DrawingType.PriceTargets => new PriceTargetsDataCacheTool(),

@@ -535,6 +535,11 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.Arc3P:
           toolView = (ToolView) new ArcToolView(dataCacheTool);
           break;
+        // the fixed-range volume profile (h/chartrest: it had no view; the tool's own Type is VolumeProfileSimple)
+        case DrawingType.ProfileFixedRange:
+        case DrawingType.VolumeProfileSimple:
+          toolView = (ToolView) new VolumeProfileTools.CustomVolumeProfileToolView(dataCacheTool);
+          break;
         // the retracement move up/down tools the tool factory makes (h/chartrest: they had no view)
         case DrawingType.IxvevioFibonacciRetracementMoveUp:
           toolView = (ToolView) new IxvevioFibonacciMoveUp.IxvevioFibonacciRetracementMoveUpToolView(dataCacheTool);
