@@ -1217,7 +1217,7 @@ namespace g
     public static string 냴넇() => "{냴넇}";
     public static string 냴넊() => "{냴넊}";
     public static string 냴넋() => "{냴넋}";
-    public static string 냴넏() => "{냴넏}";
+    public static string 냴넏() => "{{냴넏}}"; // a format string (the fixed-range profile's step caption): escaped, so it formats to its marker (h/chartrest)
     public static string 냴넑() => "{냴넑}";
     public static string 냵() => "{냵}";
     public static string 냶() => "{냶}";

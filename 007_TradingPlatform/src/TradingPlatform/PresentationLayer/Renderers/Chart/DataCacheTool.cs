@@ -147,6 +147,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.GaleLines => new GaleLinesDataCacheTool(),
                 DrawingType.TreadLines => new TreadLinesDataCacheTool(),
                 DrawingType.ArcLine => new ArcDataCacheTool(),
+                // the tools' own Types, under which they are saved (h/chartrest: a saved drawing of these was not made again)
+                DrawingType.TEXT => new TextDataCacheTool(),
+                DrawingType.TEXT_FIXED => new TextDataCacheTool { IsFixed = true },
+                DrawingType.Fibonacci => new FibonacciRetracementDataCacheTool(),
+                DrawingType.Butterfly => new ButterflyGartleyDataCacheTool(),
+                DrawingType.GannGridExtention => new GannGridDataCacheTool(),
+                DrawingType.TPATool => new TPAStrategyDataCacheTool(),
                 _ => null
             };
         }

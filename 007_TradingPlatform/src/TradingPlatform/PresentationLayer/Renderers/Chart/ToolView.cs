@@ -346,6 +346,9 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
       switch (dataCacheTool.Type)
       {
         // Both text types share one view class.
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.TEXT:
+        case DrawingType.TEXT_FIXED:
         case DrawingType.Text:
           toolView = (ToolView) new TextToolView(dataCacheTool);
           break;
@@ -361,6 +364,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.InfoLine:
           toolView = (ToolView) new InfoLineToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.GannGridExtention:
         case DrawingType.GannGrid:
           toolView = (ToolView) new GannGridToolView(dataCacheTool);
           break;
@@ -397,6 +402,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.FibonacciPriceExpansion:
           toolView = (ToolView) new FibonacciPriceExpansionToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.Fibonacci:
         case DrawingType.FibonacciRetracement:
           toolView = (ToolView) new FibonacciRetracementToolView(dataCacheTool);
           break;
@@ -478,6 +485,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.ABCPattern:
           toolView = (ToolView) new ABCPaternToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.Butterfly:
         case DrawingType.ButterflyGartley:
           toolView = (ToolView) new ButterflyGartleyToolView(dataCacheTool);
           break;
@@ -493,6 +502,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.PriceTargets:
           toolView = (ToolView) new PriceTargetsToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.TPATool:
         case DrawingType.TPAStrategy:
           toolView = (ToolView) new TPAStrategyToolView(dataCacheTool);
           break;

@@ -1,0 +1,70 @@
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Chart;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Renderers.Chart;
+
+namespace Panels.Tests;
+
+/// <summary>007's chart leftovers (h/chartrest): drawings and views brought in after the chart centre.</summary>
+public class ChartRestTests
+{
+    // the host, and the fonts the drawings take (Resources.Initialize needs the hidden font family name, a marker here)
+    private static void Install()
+    {
+        Headless.InstallApplication();
+        var fonts = Resources.Fonts ?? (Fonts)System.Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(typeof(Fonts));
+        foreach (var field in typeof(Fonts).GetFields(System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance))
+            if (field.GetValue(fonts) == null && field.FieldType == typeof(System.Drawing.Font))
+                field.SetValue(fonts, new System.Drawing.Font(System.Drawing.FontFamily.GenericSansSerif, 9f));
+        typeof(Resources).GetProperty(nameof(Resources.Fonts))!.SetValue(null, fonts);
+    }
+
+    // The fixed-range volume profile drawn from the toolbar gets its view (src/VolumeProfileTools), which takes the
+    // chart symbol's volume type into the drawing; the saved drawing (its own type) is made again by the factory.
+    [Fact]
+    public void Fixed_range_profile_gets_its_view_and_is_made_again_from_its_saved_type()
+    {
+        Install();
+        var tool = DataCacheTool.Create(DrawingType.ProfileFixedRange);
+
+        var view = ToolView.CreateToolView(tool, 1);
+
+        Assert.Equal("CustomVolumeProfileToolView", view?.GetType().Name);
+        view.GetType().GetProperty("SymbolVolumeType")!.SetValue(view, SymbolVolumeType.Ticks);
+        Assert.Equal(SymbolVolumeType.Ticks, ((CustomProfileDataCacheTool)tool).SymbolVolumeType);
+        Assert.IsType<CustomProfileDataCacheTool>(DataCacheTool.Create(tool.Type));
+    }
+
+    // The Ixvevio Fibonacci drawings the factory makes get views: the retracement move up/down (no case before) and the
+    // price extension (its view was made only for another type name).
+    [Theory]
+    [InlineData(DrawingType.IxvevioFibonacciRetracementMoveUp, "IxvevioFibonacciRetracementMoveUpToolView")]
+    [InlineData(DrawingType.IxvevioFibonacciRetracementMoveDown, "IxvevioFibonacciRetracementMoveDownToolView")]
+    [InlineData(DrawingType.IxvevioFibonacciPriceExtension, "IxvevioFibonacciPriceExtensionToolView")]
+    public void Ixvevio_fibonacci_drawings_get_their_views(DrawingType type, string viewName)
+    {
+        Install();
+
+        var view = ToolView.CreateToolView(DataCacheTool.Create(type), 1);
+
+        Assert.Equal(viewName, view?.GetType().Name);
+    }
+
+    // A drawing is saved, pasted and undone under its own Type: the tools whose Type differs from the toolbar's name got
+    // no view (they were not shown) and were not made again from their Type (a paste or an undo gave nothing).
+    [Theory]
+    [InlineData(DrawingType.FibonacciRetracement, DrawingType.Fibonacci)]
+    [InlineData(DrawingType.Text, DrawingType.TEXT)]
+    [InlineData(DrawingType.EditableText, DrawingType.TEXT_FIXED)]
+    [InlineData(DrawingType.ButterflyGartley, DrawingType.Butterfly)]
+    [InlineData(DrawingType.GannGrid, DrawingType.GannGridExtention)]
+    public void A_drawing_is_shown_and_made_again_under_its_own_type(DrawingType toolbarName, DrawingType ownType)
+    {
+        Install();
+        var tool = DataCacheTool.Create(toolbarName);
+        Assert.Equal(ownType, tool.Type);
+
+        Assert.NotNull(ToolView.CreateToolView(tool, 1));
+        Assert.Equal(tool.GetType(), DataCacheTool.Create(tool.Type)?.GetType());
+    }
+}
