@@ -67,4 +67,32 @@ public class ChartRestTests
         Assert.NotNull(ToolView.CreateToolView(tool, 1));
         Assert.Equal(tool.GetType(), DataCacheTool.Create(tool.Type)?.GetType());
     }
+
+    // 007's data latency observer (the time and sales and scalper panels' delay mark): a trade stamped 5 s ago on a live
+    // connection is a delay; on a simulated connection it is none.
+    [Fact]
+    public void Latency_observer_reports_late_trades_of_a_live_connection_only()
+    {
+        var connection = MiscTestVendor.Connect("latency");
+        try
+        {
+            var vendor = (MiscTestVendor)connection.Vendor;
+            vendor.SendSymbol("DL1", 10);
+            using var observer = new TradingPlatform.PresentationLayer.Plugins.Renderers.DataLatencyObserver { IsActive = true };
+            observer.CurrentSymbol = connection.BusinessObjects.GetSymbol("DL1");
+            var push = typeof(TradingPlatform.BusinessLayer.Integration.Vendor).GetMethod("PushMessage", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!;
+
+            push.Invoke(vendor, new object[] { new Last("DL1", 10, 1, DateTime.UtcNow.AddSeconds(-5)) });
+            Assert.True(observer.HasDataDelay);
+            Assert.InRange(observer.DataLatency.TotalSeconds, 4, 60);
+
+            connection.Type = ConnectionType.Simulation;
+            push.Invoke(vendor, new object[] { new Last("DL1", 10, 1, DateTime.UtcNow.AddSeconds(-5)) });
+            Assert.False(observer.HasDataDelay);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }
