@@ -95,4 +95,31 @@ public class ChartRestTests
             connection.Disconnect();
         }
     }
+
+    public class PowerTradesItem : System.Reflection.DispatchProxy
+    {
+        public double Volume;
+        protected override object Invoke(System.Reflection.MethodInfo m, object[] args) => m.Name == "get_CumulativeVolume" ? this.Volume : m.ReturnType.IsValueType ? Activator.CreateInstance(m.ReturnType) : null;
+    }
+
+    // The power-trades settings' filtered-volume colouring is the repository's mode (src/_): a zone whose volume reaches the
+    // level is drawn in the level's colour, a smaller one in the default colour.
+    [Fact]
+    public void Filtered_volume_colouring_marks_zones_reaching_the_level()
+    {
+        var mode = (TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades.ColoringModes.IPowerTradesColoringMode)Activator.CreateInstance(
+            typeof(ToolView).Assembly.GetType("넎.FilteredVolumeColoringMode")!, true)!;
+        Install();
+        mode.OnThemeChanged(); // as the settings do: the theme's colours
+        mode.GetType().GetProperty("Level1")!.SetValue(mode, new VolumeProfileCustomColoringLevel { IsChecked = true, Value = 500, LeftColor = System.Drawing.Color.Red });
+        TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades.PowerTradesArea Area(double volume)
+        {
+            var item = System.Reflection.DispatchProxy.Create<TradingPlatform.BusinessLayer.PowerTrades.IPowerTradesHistoryItem, PowerTradesItem>();
+            ((PowerTradesItem)(object)item).Volume = volume;
+            return new(item, "set", 0);
+        }
+
+        Assert.Equal(System.Drawing.Color.Red.ToArgb(), mode.GetStyle(Area(600)).Item1.Color.ToArgb());
+        Assert.NotEqual(System.Drawing.Color.Red.ToArgb(), mode.GetStyle(Area(400)).Item1.Color.ToArgb());
+    }
 }

@@ -138,7 +138,7 @@ namespace 넎
         /// <summary>
         /// Selection is the only thing that changes the style in this mode.
         /// </summary>
-        public (Pen Pen, Brush Fill) GetStyle(PowerTradesArea area)
+        public (Pen, Brush) GetStyle(PowerTradesArea area)
         {
             if (area.IsSelected)
             {

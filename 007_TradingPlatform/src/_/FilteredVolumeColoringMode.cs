@@ -177,7 +177,7 @@ namespace 넎
         /// Order sets priority: a selected area keeps the highlight colour even when its volume
         /// passes the level-1 threshold.
         /// </summary>
-        public (Pen Pen, Brush Fill) GetStyle(PowerTradesArea area)
+        public (Pen, Brush) GetStyle(PowerTradesArea area)
         {
             if (area.IsSelected)
             {

@@ -16,6 +16,7 @@ public static class Sound
     public const string UpdateAvailable = "{UpdateAvailable}";
     public const string DeltaUpALert = "{DeltaUpALert}"; // the power trades' delta signals (h/chartA)
     public const string DeltaDownALert = "{DeltaDownALert}";
+    public const string FilterAlert = "{FilterAlert}"; // the power trades' filtered-volume signal (h/chartrest)
 
     /// <summary>The file each sound plays unless the user picks another (its name, relative to the sounds folder).</summary>
     public static readonly IReadOnlyDictionary<string, string> Defaults = new Dictionary<string, string>
@@ -30,5 +31,6 @@ public static class Sound
         [UpdateAvailable] = UpdateAvailable,
         [DeltaUpALert] = DeltaUpALert,
         [DeltaDownALert] = DeltaDownALert,
+        [FilterAlert] = FilterAlert,
     };
 }
