@@ -30,7 +30,7 @@ namespace 냤
         /// IxvevioFibonacciLevelOptions or each handler and OnInitialize will throw
         /// InvalidCastException.
         /// </summary>
-        private IxvevioFibonacciLevelOptions IxvevioLevel => (IxvevioFibonacciLevelOptions)낒넏냃;
+        private IxvevioFibonacciLevelOptions IxvevioLevel => (IxvevioFibonacciLevelOptions)LevelOptions;
         public IxvevioFibonacciLevelViewController(TradingPlatform.PresentationLayer.Plugins.IHtmlBindable bindedObject, FibonacciLevelOptions levelOptions, string parentId)
             : base(bindedObject, levelOptions, parentId, g.qf.냄냜())
         {
@@ -145,9 +145,9 @@ namespace 냤
         /// Recomputes which controls are enabled: every extension control depends on the extension
         /// checkbox, and the base-level text additionally needs the show-base-level checkbox.
         /// </summary>
-        protected override void 낿()
+        protected override void UpdateControlsEnability()
         {
-            base.낿();
+            base.UpdateControlsEnability();
             extensionValueNumeric.Enabled = showExtensionCheckBox.Checked;
             showExtensionLineCheckBox.Enabled = showExtensionCheckBox.Checked;
             extensionLabelTextBox.Enabled = showExtensionCheckBox.Checked;
@@ -176,7 +176,7 @@ namespace 냤
             IxvevioLevel.ShowBaseLevel = showBaseLevelCheckBox.Checked;
             // Only the two checkbox handlers call 낿 because they are the only inputs that change
             // which other controls are enabled.
-            낿();
+            UpdateControlsEnability();
             OnValueChanged(null);
         }
         private void OnExtensionLabelChanged(ViewController sender)
@@ -206,7 +206,7 @@ namespace 냤
             IxvevioLevel.ShowExtension = showExtensionCheckBox.Checked;
             // Enability is refreshed before the change is raised, so the panel is already
             // consistent when listeners react.
-            낿();
+            UpdateControlsEnability();
             OnValueChanged(null);
         }
     }
