@@ -51,20 +51,24 @@ public class ChartRestTests
     }
 
     // A drawing is saved, pasted and undone under its own Type: the tools whose Type differs from the toolbar's name got
-    // no view (they were not shown) and were not made again from their Type (a paste or an undo gave nothing).
+    // no view (they were not shown) and were not made again from their Type (a paste or an undo gave nothing); five
+    // tools gave another enum's numbers as their Type (the up arrow got the cross line's view, the arc the phi channel's).
     [Theory]
-    [InlineData(DrawingType.FibonacciRetracement, DrawingType.Fibonacci)]
-    [InlineData(DrawingType.Text, DrawingType.TEXT)]
-    [InlineData(DrawingType.EditableText, DrawingType.TEXT_FIXED)]
-    [InlineData(DrawingType.ButterflyGartley, DrawingType.Butterfly)]
-    [InlineData(DrawingType.GannGrid, DrawingType.GannGridExtention)]
-    public void A_drawing_is_shown_and_made_again_under_its_own_type(DrawingType toolbarName, DrawingType ownType)
+    [InlineData(DrawingType.FibonacciRetracement, DrawingType.Fibonacci, "FibonacciRetracementToolView")]
+    [InlineData(DrawingType.Text, DrawingType.TEXT, "TextToolView")]
+    [InlineData(DrawingType.EditableText, DrawingType.TEXT_FIXED, "TextToolView")]
+    [InlineData(DrawingType.ButterflyGartley, DrawingType.Butterfly, "ButterflyGartleyToolView")]
+    [InlineData(DrawingType.GannGrid, DrawingType.GannGridExtention, "GannGridToolView")]
+    [InlineData(DrawingType.WingdingUp, DrawingType.ArrowUp, "UpArrowToolView")]
+    [InlineData(DrawingType.ArcLine, DrawingType.Arc3P, "ArcToolView")]
+    [InlineData(DrawingType.AndrewsPitchfork, DrawingType.AndrewsPitchfork, "AndrewsPitchforkToolView")]
+    public void A_drawing_is_shown_and_made_again_under_its_own_type(DrawingType toolbarName, DrawingType ownType, string viewName)
     {
         Install();
         var tool = DataCacheTool.Create(toolbarName);
         Assert.Equal(ownType, tool.Type);
 
-        Assert.NotNull(ToolView.CreateToolView(tool, 1));
+        Assert.Equal(viewName, ToolView.CreateToolView(tool, 1)?.GetType().Name);
         Assert.Equal(tool.GetType(), DataCacheTool.Create(tool.Type)?.GetType());
     }
 

@@ -19,7 +19,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             get
             {
-                return ((DrawingType)66).GetDescription();
+                return DrawingType.Arc3P.GetDescription(); // was (DrawingType)66 (h/chartrest)
             }
         }
 

@@ -154,6 +154,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.Butterfly => new ButterflyGartleyDataCacheTool(),
                 DrawingType.GannGridExtention => new GannGridDataCacheTool(),
                 DrawingType.TPATool => new TPAStrategyDataCacheTool(),
+                DrawingType.Arc3P => new ArcDataCacheTool(),
+                DrawingType.ArrowUp => new UpArrowDataCacheTool(),
+                DrawingType.ArrowDown => new DownArrowDataCacheTool(),
                 _ => null
             };
         }
