@@ -62,6 +62,7 @@ public class ChartRestTests
     [InlineData(DrawingType.WingdingUp, DrawingType.ArrowUp, "UpArrowToolView")]
     [InlineData(DrawingType.ArcLine, DrawingType.Arc3P, "ArcToolView")]
     [InlineData(DrawingType.AndrewsPitchfork, DrawingType.AndrewsPitchfork, "AndrewsPitchforkToolView")]
+    [InlineData(DrawingType.AlertHorizontalLine, DrawingType.AlertHorizontalLine, "AlertHorizontalLineToolView")]
     public void A_drawing_is_shown_and_made_again_under_its_own_type(DrawingType toolbarName, DrawingType ownType, string viewName)
     {
         Install();

@@ -451,9 +451,13 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.VIPAnalysis:
           toolView = (ToolView) new VIPAnalysisLineToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.AlertHorizontalLine:
         case DrawingType.AlertHorizontal:
           toolView = (ToolView) new AlertHorizontalLineToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.AlertVerticalLine:
         case DrawingType.AlertVertical:
           toolView = (ToolView) new AlertVerticalLineToolView(dataCacheTool);
           break;
