@@ -84,4 +84,5 @@ public enum VisibilityMode
     Always = Visible,
     Writable = HiddenInGUI,
     Full = Visible,
+    READ_ONLY = ReadOnly, // 007's multi-point line drawing (h/chartrest)
 }

@@ -128,6 +128,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.ABCPattern => new ABCPatternDataCacheTool(),
                 DrawingType.ButterflyGartley => new ButterflyGartleyDataCacheTool(),
                 DrawingType.ProfileFixedRange => new CustomProfileDataCacheTool(),
+                DrawingType.VolumeProfileSimple => new CustomProfileDataCacheTool(), // the tool's own Type (h/chartrest: a saved fixed-range profile was not made again)
                 DrawingType.HistoricalVolatility => new HistoricalVolatilityDataCacheTool(),
                 DrawingType.VolumeProfile => new VolumeProfileDataCacheTool(),
                 DrawingType.PriceTargets => new PriceTargetsDataCacheTool(),
@@ -146,6 +147,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.GaleLines => new GaleLinesDataCacheTool(),
                 DrawingType.TreadLines => new TreadLinesDataCacheTool(),
                 DrawingType.ArcLine => new ArcDataCacheTool(),
+                // the tools' own Types, under which they are saved (h/chartrest: a saved drawing of these was not made again)
+                DrawingType.TEXT => new TextDataCacheTool(),
+                DrawingType.TEXT_FIXED => new TextDataCacheTool { IsFixed = true },
+                DrawingType.Fibonacci => new FibonacciRetracementDataCacheTool(),
+                DrawingType.Butterfly => new ButterflyGartleyDataCacheTool(),
+                DrawingType.GannGridExtention => new GannGridDataCacheTool(),
+                DrawingType.TPATool => new TPAStrategyDataCacheTool(),
+                DrawingType.Arc3P => new ArcDataCacheTool(),
+                DrawingType.ArrowUp => new UpArrowDataCacheTool(),
+                DrawingType.ArrowDown => new DownArrowDataCacheTool(),
                 _ => null
             };
         }

@@ -346,6 +346,9 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
       switch (dataCacheTool.Type)
       {
         // Both text types share one view class.
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.TEXT:
+        case DrawingType.TEXT_FIXED:
         case DrawingType.Text:
           toolView = (ToolView) new TextToolView(dataCacheTool);
           break;
@@ -361,6 +364,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.InfoLine:
           toolView = (ToolView) new InfoLineToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.GannGridExtention:
         case DrawingType.GannGrid:
           toolView = (ToolView) new GannGridToolView(dataCacheTool);
           break;
@@ -397,12 +402,16 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.FibonacciPriceExpansion:
           toolView = (ToolView) new FibonacciPriceExpansionToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.Fibonacci:
         case DrawingType.FibonacciRetracement:
           toolView = (ToolView) new FibonacciRetracementToolView(dataCacheTool);
           break;
         case DrawingType.FibonacciPriceExtension:
           toolView = (ToolView) new FibonacciPriceExtensionToolView(dataCacheTool);
           break;
+        // the tool's own type (h/chartrest: the view was made only for FibonacciPriceExtensionIxvevio, which no tool has)
+        case DrawingType.IxvevioFibonacciPriceExtension:
         case DrawingType.FibonacciPriceExtensionIxvevio:
           toolView = (ToolView) new IxvevioFibonacciPriceExtensionToolView(dataCacheTool);
           break;
@@ -442,9 +451,13 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.VIPAnalysis:
           toolView = (ToolView) new VIPAnalysisLineToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.AlertHorizontalLine:
         case DrawingType.AlertHorizontal:
           toolView = (ToolView) new AlertHorizontalLineToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.AlertVerticalLine:
         case DrawingType.AlertVertical:
           toolView = (ToolView) new AlertVerticalLineToolView(dataCacheTool);
           break;
@@ -476,6 +489,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.ABCPattern:
           toolView = (ToolView) new ABCPaternToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.Butterfly:
         case DrawingType.ButterflyGartley:
           toolView = (ToolView) new ButterflyGartleyToolView(dataCacheTool);
           break;
@@ -491,6 +506,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.PriceTargets:
           toolView = (ToolView) new PriceTargetsToolView(dataCacheTool);
           break;
+        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        case DrawingType.TPATool:
         case DrawingType.TPAStrategy:
           toolView = (ToolView) new TPAStrategyToolView(dataCacheTool);
           break;
@@ -532,6 +549,18 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
           break;
         case DrawingType.Arc3P:
           toolView = (ToolView) new ArcToolView(dataCacheTool);
+          break;
+        // the fixed-range volume profile (h/chartrest: it had no view; the tool's own Type is VolumeProfileSimple)
+        case DrawingType.ProfileFixedRange:
+        case DrawingType.VolumeProfileSimple:
+          toolView = (ToolView) new VolumeProfileTools.CustomVolumeProfileToolView(dataCacheTool);
+          break;
+        // the retracement move up/down tools the tool factory makes (h/chartrest: they had no view)
+        case DrawingType.IxvevioFibonacciRetracementMoveUp:
+          toolView = (ToolView) new IxvevioFibonacciMoveUp.IxvevioFibonacciRetracementMoveUpToolView(dataCacheTool);
+          break;
+        case DrawingType.IxvevioFibonacciRetracementMoveDown:
+          toolView = (ToolView) new IxvevioFibonacciMoveDown.IxvevioFibonacciRetracementMoveDownToolView(dataCacheTool);
           break;
         case DrawingType.NONE:
           throw new NotSupportedException("NONE ToolView type is not supported");
