@@ -10,7 +10,7 @@ namespace 냤;
 /// constructor.
 /// </summary>
 class ScriptInfoHotkeyItemViewController<TLookup, TScriptInfo, THotkeyInformation>
-  : 넎.넎낧
+  : 넎낧
   where TLookup : ScriptInfoLookupViewController<TScriptInfo>
   where TScriptInfo : ScriptInfo
   where THotkeyInformation : ScriptInfoCustomHotkeyInformation<TScriptInfo>

@@ -254,6 +254,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                             throw new System.InvalidOperationException(g.qf.냞냀());
                         result = customFactory(bindedObject, settingItem, parentId);
                         break;
+                    // The hotkeys list (SettingItemHotkeyList) had no case, so no editor was made for it (h/editors).
+                    case SettingItemType.HotkeyList:
+                        result = new 넎.HotkeyListViewController(bindedObject, settingItem, parentId);
+                        break;
                     case SettingItemType.Alignment:
                         result = new Settings.SettingItemAlignmentViewController(bindedObject, settingItem, parentId);
                         break;

@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom
     /// Holds the user's custom hotkeys, caps how many can exist and filters loaded hotkeys down to
     /// the types this host supports.
     /// </summary>
-    public class CustomHotkeysContainer
+    public partial class CustomHotkeysContainer
     {
         public CustomHotkeysType[] SupportedCustomHotkeys { get; set; }
         public List<CustomHotkey> CustomHotkeys { get; set; }

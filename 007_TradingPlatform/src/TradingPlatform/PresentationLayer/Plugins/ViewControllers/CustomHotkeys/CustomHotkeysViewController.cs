@@ -17,7 +17,7 @@ using TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomHotkeys.Lo
 /// <summary>
 /// View controller that shows the collection of custom hotkeys.
 /// </summary>
-internal class CustomHotkeysViewController : TemplateViewController
+internal partial class CustomHotkeysViewController : TemplateViewController
 {
     private readonly CustomHotkeysContainer apply;
 
@@ -325,16 +325,16 @@ internal class CustomHotkeysViewController : TemplateViewController
         // else falls back to the generic controller.
         CustomHotkeyViewController viewController = a.HotkeyType switch
         {
-            CustomHotkeysType.RunStrategy when a is RunStrategyCustomHotkeyInformation rhi => new RunStrategyCustomHotkeyViewController(BindedObject, rhi, id),
+            CustomHotkeysType.RunStrategy when a is RunStrategyCustomHotkeyInformation rhi => new 난.RunStrategyHotkeyItemViewController(BindedObject, rhi, id),
             CustomHotkeysType.ChangeSymbol when a is ChangeSymbolCustomHotkeyInformation chi => new ChangeSymbolCustomHotkeyViewController(BindedObject, chi, id),
-            CustomHotkeysType.OpenTemplate when a is OpenTemplateCustomHotkeyInformation oth => new OpenTemplateCustomHotkeyViewController(BindedObject, oth, id),
+            CustomHotkeysType.OpenTemplate when a is OpenTemplateCustomHotkeyInformation oth => new 냤.OpenTemplateHotkeyItemViewController(BindedObject, oth, id),
             CustomHotkeysType.AddIndicator when a is AddIndicatorCustomHotkeyInformation aih => new AddIndicatorCustomHotkeyViewController(BindedObject, aih, id),
             CustomHotkeysType.ApplySymbolList when a is ApplySymbolListCustomHotkeyInformation asi => new ApplySymbolListCustomHotkeyViewController(BindedObject, asi, id),
-            CustomHotkeysType.OpenPlugin or CustomHotkeysType.OpenBuyOEPlugin or CustomHotkeysType.OpenSellOEPlugin when a is OpenPluginCustomHotkeyInformation opi => new OpenPluginCustomHotkeyViewController(BindedObject, opi, id),
+            CustomHotkeysType.OpenPlugin or CustomHotkeysType.OpenBuyOEPlugin or CustomHotkeysType.OpenSellOEPlugin when a is OpenPluginCustomHotkeyInformation opi => new 냤.OpenPluginHotkeyItemViewController(BindedObject, opi, id),
             CustomHotkeysType.ApplyAggregation when a is ApplyAggregationCustomHotkeyInformation apa => new ApplyAggregationCustomHotkeyViewController(BindedObject, apa, id),
-            CustomHotkeysType.PlaceCustomOrder when a is PlaceOrderCustomHotkeyInformation pca => new PlaceOrderCustomHotkeyViewController(BindedObject, pca, id),
-            CustomHotkeysType.ApplyDrawingTool when a is ApplyDrawingToolCustomHotkeyInformation adc => new ApplyDrawingToolCustomHotkeyViewController(BindedObject, adc, id),
-            CustomHotkeysType.SwitchWorkspace when a is SwitchWorkspaceCustomHotkeyInformation swa => new SwitchWorkspaceCustomHotkeyViewController(BindedObject, swa, id),
+            CustomHotkeysType.PlaceCustomOrder when a is PlaceOrderCustomHotkeyInformation pca => new 냤.PlaceOrderHotkeyItemViewController(BindedObject, pca, id),
+            CustomHotkeysType.ApplyDrawingTool when a is ApplyDrawingToolCustomHotkeyInformation adc => new 냤.ApplyDrawingToolHotkeyItemViewController(BindedObject, adc, id),
+            CustomHotkeysType.SwitchWorkspace when a is SwitchWorkspaceCustomHotkeyInformation swa => new 냤.SwitchWorkspaceHotkeyViewController(BindedObject, swa, id),
             _ => new CustomHotkeyViewController(BindedObject, a, "CustomHotkeyViewController", id)
         };
 
