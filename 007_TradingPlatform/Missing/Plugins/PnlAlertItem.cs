@@ -4,7 +4,7 @@ namespace TradingPlatform.PresentationLayer.Plugins;
 
 /// <summary>A P/L alert on a symbol's positions: it fires when the position's P/L crosses TargetValue (a positive
 /// target upwards, a negative one downwards).</summary>
-public class PnlAlertItem : ITriggerItem
+public partial class PnlAlertItem : ITriggerItem
 {
     public Symbol Symbol { get; set; }
 

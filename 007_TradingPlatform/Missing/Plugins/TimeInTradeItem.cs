@@ -4,7 +4,7 @@ namespace TradingPlatform.PresentationLayer.Plugins;
 
 /// <summary>A time-in-trade alert: it fires when a position of the symbol (of the chosen P/L direction) has been open
 /// TimeInSeconds, counted from the position's start or from the alert's activation, whichever is later.</summary>
-public class TimeInTradeItem : ITriggerItem
+public partial class TimeInTradeItem : ITriggerItem
 {
     private bool isChecked;
 

@@ -173,7 +173,7 @@ namespace 냤
 
             this.container = new TimeInTradeContainer
             {
-                TimeInTradeItems = items.ToArray()
+                TimeInTradeItems = items.ToList()
                 ,
                 OnItemEnabilityChanged = HandleItemEnabilityChanged
             };

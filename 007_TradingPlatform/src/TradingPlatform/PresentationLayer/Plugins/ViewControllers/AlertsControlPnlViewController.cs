@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// One alert row: instrument lookup, rise or fall switch, magnitude input, check box and remove
     /// button. It edits the PnlAlertItem it was given in place.
     /// </summary>
-    class AlertsControlPnlViewController : TemplateViewController
+    partial class AlertsControlPnlViewController : TemplateViewController
     {
         private const string AlertItemModelId = "alertItem";
 

@@ -139,7 +139,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 
                 newRowValue = new PnlAlertsContainer
                 {
-                    PnlAlerts = values.ToArray(),
+                    PnlAlerts = values.ToList(),
                     OnAlertEnabilityChanged = this.OnAlertEnabilityChanged,
                 };
 

@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// Edits one TimeInTradeItem row through five child controls and writes every user change
     /// straight back into that item.
     /// </summary>
-    class TimeInTradeItemViewController : TemplateViewController
+    partial class TimeInTradeItemViewController : TemplateViewController
     {
         #region Fields
 
