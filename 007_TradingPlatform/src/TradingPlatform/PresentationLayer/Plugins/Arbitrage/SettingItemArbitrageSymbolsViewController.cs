@@ -109,15 +109,15 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
         public override void Localize()
         {
             base.Localize();
-            BindedObject.UpdateHtml(ElementId + g.qf.냀낱(), HtmlAction.SetInnerHtml, loc._(g.qf.냄낚(), category: g.qf.냄냸()));
+            BindedObject.UpdateHtml(ElementId + g.qf.냀낱(), HtmlAction.SetInnerHtml, loc._(g.qf.냄낚(), localizationGroup: g.qf.냄냸()));
 
             if (addButton != null)
-                addButton.Text = loc._(g.qf.냄낸(), category: g.qf.냄냸()).ToUpper();
+                addButton.Text = loc._(g.qf.냄낸(), localizationGroup: g.qf.냄냸()).ToUpper();
 
             if (emptyListView != null)
             {
-                emptyListView.LabelText = loc._(g.qf.냄낦(), category: g.qf.냄냸());
-                emptyListView.ButtonText = loc._(g.qf.냄낽(), category: g.qf.냄냸());
+                emptyListView.LabelText = loc._(g.qf.냄낦(), localizationGroup: g.qf.냄냸());
+                emptyListView.ButtonText = loc._(g.qf.냄낽(), localizationGroup: g.qf.냄냸());
             }
         }
 
