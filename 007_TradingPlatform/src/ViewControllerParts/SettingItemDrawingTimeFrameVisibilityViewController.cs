@@ -196,7 +196,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
                     Name = g.qf.냄넑(),
                     Parameters = new PluginParameters()
                       .Add(
-                         key: g.qf.낽(),
+                         name: g.qf.낽(),
                          value: new TimeFrameParameters()
                          {
                              OnSelectedValueCallback = OnTimeFrameSelected,
@@ -204,11 +204,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
                          }
                       )
                       .Add(
-                         key: g.qf.낡(),
+                         name: g.qf.낡(),
                          value: new Point(bounds.X - 1, bounds.Bottom + 3)
                       )
                       .Add(
-                         key: g.qf.났(),
+                         name: g.qf.났(),
                          value: NativeWindowDefaultPositionType.ManualWithCorrectingScreenBorders
                       )
                 }
@@ -247,11 +247,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
                         Name = g.qf.냼낿(),
                         Parameters = new PluginParameters()
                           .Add(
-                             key: g.qf.낡(),
+                             name: g.qf.낡(),
                              value: addButton.Bounds.Location
                           )
                           .Add(
-                             key: g.qf.냇(),
+                             name: g.qf.냇(),
                              value: loc._(g.qf.냄낡(), null, g.qf.냄낲())
                           )
                     }

@@ -166,12 +166,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItemIxvevioFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Point:
                         result = new SettingItemPointViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.DrawingTimeFrameVisibilityItem:
                         result = new SettingItemDrawingTimeFrameVisibilityViewController(bindedObject, settingItem, parentId);
                         break;
