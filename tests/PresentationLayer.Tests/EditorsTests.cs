@@ -128,4 +128,25 @@ public class EditorsTests
         itemType.GetProperty("ValidPrice")!.SetValue(item, 101.0);
         Assert.True(double.IsNaN(Calculate("SizeAheadCalculator", item)));
     }
+
+    [Fact]
+    public void TimeInTradeEditorEditsItsSettingAndMarksTheAlertForAReset()
+    {
+        var alert = new TimeInTradeItem { TimeInSeconds = 60 };
+        var setting = new SettingItemObject("timeInTrade", new TimeInTradeContainer { TimeInTradeItems = { alert } });
+        var type = Plugins.GetType("냤.SettingItemTimeInTradeViewController")!;
+        var editor = (SettingItemViewController)Activator.CreateInstance(type, new FakeHtml(), setting, null)!;
+        editor.Initialize();
+        editor.Populate();
+
+        var row = Field<System.Collections.IList>(editor, "itemControllers")[0]!;
+        Field<NumericViewController>(row, "numericViewController").Value = 90;
+
+        // the setting holds a new container with an edited copy of the alert, to be counted from now
+        var edited = Assert.Single(((TimeInTradeContainer)setting.Value).TimeInTradeItems);
+        Assert.Equal(90, edited.TimeInSeconds);
+        Assert.True(edited.NeedTimeResetToNow);
+        Assert.Equal(alert, edited);
+        Assert.Equal(60, alert.TimeInSeconds);
+    }
 }
