@@ -166,12 +166,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         result = new SettingItemIxvevioFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.Point:
                         result = new SettingItemPointViewController(bindedObject, settingItem, parentId);
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.DrawingTimeFrameVisibilityItem:
                         result = new SettingItemDrawingTimeFrameVisibilityViewController(bindedObject, settingItem, parentId);
                         break;
@@ -253,6 +253,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                         if (customFactory == null)
                             throw new System.InvalidOperationException(g.qf.냞냀());
                         result = customFactory(bindedObject, settingItem, parentId);
+                        break;
+                    // The hotkeys list (SettingItemHotkeyList) had no case, so no editor was made for it (h/editors).
+                    case SettingItemType.HotkeyList:
+                        result = new 넎.HotkeyListViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.Alignment:
                         result = new Settings.SettingItemAlignmentViewController(bindedObject, settingItem, parentId);
