@@ -59,7 +59,6 @@ namespace 넎
             VariableTick variableTick = FindVariableTick(Price);
             pricePicker.Populate();
             pricePicker.DecimalPlaces = variableTick.Precision ?? CoreMath.GetValuePrecision((decimal)variableTick.TickSize);
-            pricePicker.DecimalPlaces = variableTick.Precision ?? TickDecimals.Of(variableTick.TickSize);
             pricePicker.Increment = (decimal)variableTick.TickSize;
             // The shown price is rounded to the tick, for example 1.23456 with tick 0.01 displays
             // as 1.23, while Price itself stays unrounded until the user edits it.
