@@ -54,7 +54,7 @@ namespace ChartPanel
             // added to the toolbar below. An override that does not assign symbolController would
             // add a null item there.
             this.InitializeSymbolLookup();
-            this.dataLatencyObserver = new TradingPlatform.PresentationLayer.Plugins.DataLatencyObserver()
+            this.dataLatencyObserver = new TradingPlatform.PresentationLayer.Plugins.Renderers.DataLatencyObserver()
             {
                 IsActive = true,
             };
