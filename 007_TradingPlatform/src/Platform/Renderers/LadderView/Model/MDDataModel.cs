@@ -63,7 +63,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
 
     private bool hasEnabledSizeLevelColors;
 
-    private MDRowColoringMethodEnum coloringMethod = MDRowColoringMethodEnum.Default;
+    private MDRowColoringMethodEnum coloringMethod = MDRowColoringMethodEnum.ByRows;
 
     #endregion
 
@@ -198,7 +198,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
         // and StepToMaxSize work per row from the side's min and max sizes.
         switch (coloringMethod)
         {
-            case MDRowColoringMethodEnum.Default:
+            case MDRowColoringMethodEnum.ByRows:
                 defaultColoring.낿(asks, bids, top);
                 break;
             case MDRowColoringMethodEnum.ByCumulativeSize:
@@ -234,7 +234,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                 // A method with no case here leaves the row at the default row and font colours.
                 switch (coloringMethod)
                 {
-                    case MDRowColoringMethodEnum.Default:
+                    case MDRowColoringMethodEnum.ByRows:
                         (rowFontColor, rowColor) = defaultColoring.
                             낿(MDOrderSide.Offer);
                         break;
@@ -308,7 +308,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
 
                 switch (coloringMethod)
                 {
-                    case MDRowColoringMethodEnum.Default:
+                    case MDRowColoringMethodEnum.ByRows:
                         (rowFontColor, rowColor) = defaultColoring
                             .낿(MDOrderSide.Bid);
                         break;
@@ -634,7 +634,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
         SettingItemRelationVisibility relation = new SettingItemRelationVisibility(
             g.qf.낣냯(),
             items.FirstOrDefault(item => (int)item.Value == 
-                                      (int)MDRowColoringMethodEnum.Default));
+                                      (int)MDRowColoringMethodEnum.ByRows));
         
         return ((냣.냣냳)defaultColoring).낿(relation);
     }

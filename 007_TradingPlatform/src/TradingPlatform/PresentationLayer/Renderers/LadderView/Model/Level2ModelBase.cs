@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView.Model
     /// Base ladder model. It holds the symbol, account, permissions, row sizing, custom tick size
     /// and saved settings, with empty virtual hooks for derived models.
     /// </summary>
-    public class Level2ModelBase: ICustomizable, IDisposable
+    public partial class Level2ModelBase: ICustomizable, IDisposable
     {
         protected const string USE_CUSTOM_TICK_SIZE_SI = "UseCustomTickSize";
         private Symbol symbol;

@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
     /// <summary>
     /// A ladder row with display colours and the time of its quote.
     /// </summary>
-    public class MDDataItem : Level2DataItemBase
+    public partial class MDDataItem : Level2DataItemBase
     {
         public DateTime QuoteDateTime;
         public Color BackColor, FontColor;

@@ -1,0 +1,239 @@
+// The market-depth ladder's row colourings (absent from the repository; written from MDDataModel, their one caller).
+// Each returns a (font, back) pair for a row of a side: 냣냳 is their base (sell/buy colour pairs, their settings, the
+// theme's colours), 넎냒 colours by rows, 넎넇 by cumulative size, 냣넋 by price, 넎넊 relative to the side's sizes,
+// 넎냃 in steps to the side's largest size. 너낙 is one size-threshold colour level.
+namespace 너
+{
+    using System.Drawing;
+
+    /// <summary>A size threshold with its sell (ask) and buy (bid) row colours; 낒낭낞 switches it on.</summary>
+    internal class 너낙
+    {
+        internal Color 낒넌낿; // sell back
+        internal Color 낒낭낮; // sell font
+        internal Color 낒넌낭; // buy back
+        internal Color 낒넌낒; // buy font
+        internal double 낒넌넌; // threshold
+        internal bool 낒낭낞; // enabled
+    }
+}
+
+namespace 냣
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Drawing;
+    using Platform.Renderers.LadderView.Model;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.PresentationLayer.Plugins;
+
+    /// <summary>Base of the row colourings: a font/back pair per side, saved under the colouring's own names.</summary>
+    internal abstract class 냣냳
+    {
+        protected Color SellFont, SellBack, BuyFont, BuyBack;
+
+        protected 냣냳() => OnThemeChanged();
+
+        /// <summary>Prefix of this colouring's setting names.</summary>
+        protected abstract string Name { get; }
+
+        /// <summary>Prepares the pass over the visible window (asks and bids from the top of the book, first row top).</summary>
+        internal virtual void 낿(Level2Item[] asks, Level2Item[] bids, int top) { }
+
+        /// <summary>The colouring's settings, shown while it is the selected method.</summary>
+        internal virtual IList<SettingItem> 낿(SettingItemRelationVisibility relation)
+        {
+            var list = new List<SettingItem>
+            {
+                new SettingItemPairColor(Name + "SellColors", new PairColor(SellFont, SellBack)) { Text = loc._(Name + "SellColors"), SortIndex = 3, Relation = relation },
+                new SettingItemPairColor(Name + "BuyColors", new PairColor(BuyFont, BuyBack)) { Text = loc._(Name + "BuyColors"), SortIndex = 4, Relation = relation },
+            };
+            list.AddRange(GetOwnSettings(relation));
+            return list;
+        }
+
+        protected virtual IEnumerable<SettingItem> GetOwnSettings(SettingItemRelationVisibility relation) => Array.Empty<SettingItem>();
+
+        /// <summary>Reads the colouring's settings back.</summary>
+        internal virtual void 낿(SettingsHolder settings)
+        {
+            if (settings.TryGetValue(Name + "SellColors", out var item) && item.Value is PairColor sell)
+                (SellFont, SellBack) = (sell.Color1, sell.Color2);
+            if (settings.TryGetValue(Name + "BuyColors", out item) && item.Value is PairColor buy)
+                (BuyFont, BuyBack) = (buy.Color1, buy.Color2);
+        }
+
+        public virtual void OnThemeChanged()
+        {
+            var theme = Application.Instance?.Themes?.SelectedTheme;
+            SellBack = theme?.SellActiveColor ?? Color.FromArgb(200, 60, 60);
+            BuyBack = theme?.BuyActiveColor ?? Color.FromArgb(60, 160, 60);
+            SellFont = BuyFont = Color.White;
+        }
+
+        protected (Color font, Color back) Side(MDOrderSide side) => side == MDOrderSide.Offer ? (SellFont, SellBack) : (BuyFont, BuyBack);
+
+        /// <summary>The side's back colour faded by ratio (0: half its strength, 1: the full colour).</summary>
+        protected static Color Fade(Color color, double ratio)
+        {
+            ratio = double.IsNaN(ratio) ? 0 : Math.Clamp(ratio, 0, 1);
+            return Color.FromArgb((int)(80 + 175 * ratio), color.R, color.G, color.B);
+        }
+
+        /// <summary>The alternate shade of a colour (every other band).</summary>
+        protected static Color Shade(Color color) => Color.FromArgb(color.A, color.R * 3 / 4, color.G * 3 / 4, color.B * 3 / 4);
+
+        protected static double ReadDouble(SettingsHolder settings, string name, double current)
+            => settings.TryGetValue(name, out var item) && item.Value is double d ? d : current;
+    }
+
+    /// <summary>By price: rows alternate shade each time the price crosses a multiple of the price step.</summary>
+    internal class 냣넋 : 냣냳
+    {
+        private readonly Dictionary<(MDOrderSide, int), bool> shaded = new();
+        internal double PriceStep = 1;
+
+        protected override string Name => "ByPrice";
+
+        internal override void 낿(Level2Item[] asks, Level2Item[] bids, int top)
+        {
+            shaded.Clear();
+            Mark(MDOrderSide.Offer, asks);
+            Mark(MDOrderSide.Bid, bids);
+        }
+
+        private void Mark(MDOrderSide side, Level2Item[] items)
+        {
+            for (int i = 0; i < items.Length; i++)
+                shaded[(side, i)] = PriceStep > 0 && ((long)Math.Floor(items[i].Price / PriceStep + 1e-9)) % 2 != 0;
+        }
+
+        internal (Color, Color) 낿(MDOrderSide side, int index)
+        {
+            var (font, back) = Side(side);
+            return shaded.TryGetValue((side, index), out var s) && s ? (font, Shade(back)) : (font, back);
+        }
+
+        protected override IEnumerable<SettingItem> GetOwnSettings(SettingItemRelationVisibility relation)
+        {
+            yield return new SettingItemDouble(Name + "Step", PriceStep) { Text = loc._(Name + "Step"), Minimum = 0.00000001, Increment = 0.00000001, DecimalPlaces = 8, SortIndex = 5, Relation = relation };
+        }
+
+        internal override void 낿(SettingsHolder settings)
+        {
+            base.낿(settings);
+            PriceStep = ReadDouble(settings, Name + "Step", PriceStep);
+        }
+    }
+}
+
+namespace 넎
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Drawing;
+    using Platform.Renderers.LadderView.Model;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.PresentationLayer.Plugins;
+
+    /// <summary>By rows: each side's rows alternate between its colour and a shade of it, counted from the window top.</summary>
+    internal class 넎냒 : 냣.냣냳
+    {
+        private int askRow, bidRow;
+
+        protected override string Name => "ByRows";
+
+        internal override void 낿(Level2Item[] asks, Level2Item[] bids, int top) => askRow = bidRow = 0;
+
+        internal (Color, Color) 낿(MDOrderSide side)
+        {
+            var row = side == MDOrderSide.Offer ? askRow++ : bidRow++;
+            var (font, back) = Side(side);
+            return (font, row % 2 == 0 ? back : Shade(back));
+        }
+    }
+
+    /// <summary>By cumulative size: the shade changes each time the side's cumulative size passes another step.</summary>
+    internal class 넎넇 : 냣.냣냳
+    {
+        private readonly Dictionary<(MDOrderSide, int), bool> shaded = new();
+        internal double SizeStep = 100;
+
+        protected override string Name => "ByCumulativeSize";
+
+        internal override void 낿(Level2Item[] asks, Level2Item[] bids, int top)
+        {
+            shaded.Clear();
+            Mark(MDOrderSide.Offer, asks);
+            Mark(MDOrderSide.Bid, bids);
+        }
+
+        private void Mark(MDOrderSide side, Level2Item[] items)
+        {
+            double cumulative = 0;
+            for (int i = 0; i < items.Length; i++)
+            {
+                // The tier is that of the cumulative size before the row: a row that completes a step keeps its tier.
+                shaded[(side, i)] = SizeStep > 0 && ((long)Math.Floor(cumulative / SizeStep)) % 2 != 0;
+                cumulative += items[i].Size;
+            }
+        }
+
+        internal (Color, Color) 낿(MDOrderSide side, int index)
+        {
+            var (font, back) = Side(side);
+            return shaded.TryGetValue((side, index), out var s) && s ? (font, Shade(back)) : (font, back);
+        }
+
+        protected override IEnumerable<SettingItem> GetOwnSettings(SettingItemRelationVisibility relation)
+        {
+            yield return new SettingItemDouble(Name + "Step", SizeStep) { Text = loc._(Name + "Step"), Minimum = 0.00000001, Increment = 1, DecimalPlaces = 8, SortIndex = 5, Relation = relation };
+        }
+
+        internal override void 낿(SettingsHolder settings)
+        {
+            base.낿(settings);
+            SizeStep = ReadDouble(settings, Name + "Step", SizeStep);
+        }
+    }
+
+    /// <summary>Relative to size: the side's colour fades with the row's size between the side's smallest and largest.</summary>
+    internal class 넎넊 : 냣.냣냳
+    {
+        protected override string Name => "RelativeToSize";
+
+        internal (Color, Color) 낿(MDOrderSide side, double min, double max, double size)
+        {
+            var (font, back) = Side(side);
+            return (font, Fade(back, max > min ? (size - min) / (max - min) : 1));
+        }
+    }
+
+    /// <summary>Step to max size: as relative to size, in a number of equal steps up to the side's largest size.</summary>
+    internal class 넎냃 : 냣.냣냳
+    {
+        internal int Steps = 5;
+
+        protected override string Name => "StepToMaxSize";
+
+        internal (Color, Color) 낿(MDOrderSide side, double min, double max, double size)
+        {
+            var (font, back) = Side(side);
+            var ratio = max > 0 ? size / max : 1;
+            var steps = Math.Max(1, Steps);
+            return (font, Fade(back, Math.Ceiling(ratio * steps - 1e-9) / steps));
+        }
+
+        protected override IEnumerable<SettingItem> GetOwnSettings(SettingItemRelationVisibility relation)
+        {
+            yield return new SettingItemInteger(Name + "Steps", Steps) { Text = loc._(Name + "Steps"), Minimum = 1, Maximum = 100, SortIndex = 5, Relation = relation };
+        }
+
+        internal override void 낿(SettingsHolder settings)
+        {
+            base.낿(settings);
+            if (settings.TryGetValue(Name + "Steps", out var item) && item.Value is int steps)
+                Steps = steps;
+        }
+    }
+}
