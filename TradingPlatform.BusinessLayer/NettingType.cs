@@ -41,4 +41,6 @@ public enum NettingType
     NetOppositeTarget = OnePosition,
     // the chart's break-even command's name (h/chartb)
     PartialNetting = 140,
+    // the scalper position info (h/scalper): netting off, long and short legs side by side
+    Off = MultiPosition,
 }

@@ -76,4 +76,5 @@ public enum VisibilityMode
     // 046's bind panel (h/bind): its children's relative margins, kept in settings, not shown
     Debug = HiddenInGUI,
     UserModeOnly = Visible, // 046's option analytics panel (h/optmain): its settings shown to the user
+    AccountManagementHidden = Visible, // the scalper position info (h/scalper): shown in its own settings, not in account management
 }

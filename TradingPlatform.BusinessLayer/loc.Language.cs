@@ -4,6 +4,8 @@ namespace TradingPlatform.BusinessLayer;
 public enum Language
 {
     en,
+    // the scalper's position info (h/scalper): the language its setting captions are asked in
+    T,
 }
 
 public static partial class loc

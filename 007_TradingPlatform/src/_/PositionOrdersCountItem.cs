@@ -136,7 +136,7 @@ namespace 난 {
 				return dataObject.BuyOrdersCount.GetValueOrDefault().ToString();
 			}
 
-			int? sellOrdersCount = dataObject.SellOrdersCount;
+			var sellOrdersCount = dataObject.SellOrdersCount;
 			return sellOrdersCount.GetValueOrDefault().ToString();
 		}
 	}

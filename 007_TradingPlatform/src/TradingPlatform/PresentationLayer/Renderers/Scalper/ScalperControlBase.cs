@@ -359,7 +359,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
         {
             base.OnThemeChanged();
 
-            this.GeneralSettings.ThemeChanged();
+            this.GeneralSettings.ThemeChanged(false);
 
             // Row height follows the main font: a font 13.2 px high rounds up to 14 and gives 21
             // px rows. The same formula is repeated in the Settings setter and both must stay in

@@ -171,7 +171,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView.Renderers.Posit
 
 
             font_main = new Font(Core.Instance.DefaultFontName, 9, GraphicsUnit.Point);
-            font_value = Fonts.UbuntuBold12;
+            font_value = Resources.Fonts.UbuntuBold12;
 
 
             // The brushes and localized captions must exist before the first Draw.
@@ -380,7 +380,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView.Renderers.Posit
                         return d.ToString();
                     }
 
-                    return asset.FormatPriceWithCurrency(d, showUnit: ShowUnit);
+                    return asset.FormatPriceWithCurrency(d, ShowUnit);
 
 
                 case PositionInfoTypeEnum.PLByTicks:

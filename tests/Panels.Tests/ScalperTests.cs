@@ -1,0 +1,65 @@
+using System.Reflection;
+using Platform.Renderers.LadderView.Model;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
+
+namespace Panels.Tests;
+
+/// <summary>A vendor that sends a symbol and its book (the scalper's tests).</summary>
+public class ScalperTestVendor : Vendor
+{
+    public const string VENDOR_NAME = "Panels scalper test vendor";
+
+    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
+
+    public void SendSymbol(string id) => this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.5, HistoryType = HistoryType.BidAsk });
+
+    public void SendBook(string id, (double Price, double Size)[] bids, (double Price, double Size)[] asks)
+    {
+        var dom = new DOMQuote(id, DateTime.UtcNow);
+        dom.Bids.AddRange(bids.Select((b, i) => new Level2Quote(QuotePriceType.Bid, id, "b" + i, b.Price, b.Size, DateTime.UtcNow)));
+        dom.Asks.AddRange(asks.Select((a, i) => new Level2Quote(QuotePriceType.Ask, id, "a" + i, a.Price, a.Size, DateTime.UtcNow)));
+        this.PushMessage(dom);
+    }
+}
+
+public class ScalperTests
+{
+    private static (ScalperTestVendor, Symbol) Market(string id)
+    {
+        _ = TestMarket.Connection;
+        Headless.InstallApplication();
+        var connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "scalper " + id, VendorName = ScalperTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        connection.Connect();
+        var vendor = (ScalperTestVendor)connection.Vendor;
+        vendor.SendSymbol(id);
+        return (vendor, connection.BusinessObjects.GetSymbol(id));
+    }
+
+    private static double Internal(MDDataItem item, string name)
+        => (double)typeof(MDDataItem).GetProperty(name, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(item)!;
+
+    // The market-depth model builds its rows from the symbol's book: asks from the lowest, bids from the highest price,
+    // each with its size, the cumulative size from the top and the size-weighted average price; totals and best prices.
+    [Fact]
+    public void Market_depth_model_builds_rows_with_cumulative_sizes_from_the_book()
+    {
+        var (vendor, symbol) = Market("MD1");
+        vendor.SendBook("MD1", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
+        var model = new MDDataModel { Symbol = symbol, Height = 200 };
+
+        model.RecalculateItems();
+
+        Assert.Equal([100, 100.5, 101], model.AskItems.Select(i => i.Price));
+        Assert.Equal([2, 6, 15], model.AskItems.Select(i => Internal(i, "낒냤넏")));
+        Assert.Equal((100 * 2 + 100.5 * 4) / 6, Internal(model.AskItems[1], "낒냤냧"), 9);
+        Assert.Equal([99.5, 99], model.BidItems.Select(i => i.Price));
+        Assert.Equal([3, 10], model.BidItems.Select(i => Internal(i, "낒냤넏")));
+        Assert.Equal(15, model.AsksTotal);
+        Assert.Equal(10, model.BidsTotal);
+        Assert.Equal(100, model.CurrentAsk);
+        Assert.Equal(99.5, model.CurrentBid);
+    }
+}
