@@ -2,6 +2,7 @@ using System.Reflection;
 using Platform.Renderers.LadderView.Model;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.PresentationLayer.Renderers.LadderView.Renderers.PositionIfoRenderer;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
 namespace Panels.Tests;
@@ -61,5 +62,22 @@ public class ScalperTests
         Assert.Equal(10, model.BidsTotal);
         Assert.Equal(100, model.CurrentAsk);
         Assert.Equal(99.5, model.CurrentBid);
+    }
+
+    // The ladder's position info sums the account's positions on the symbol: net quantity, average open price, side.
+    [Fact]
+    public void Position_info_sums_the_accounts_position_on_the_symbol()
+    {
+        var symbol = OpsMarket.Vendor.AddSymbol("PI" + Guid.NewGuid().ToString("N")[..6], 101, 101.5);
+        OpsMarket.Vendor.OpenPosition(symbol.Id, 100);
+        var account = OpsMarket.Connection.BusinessObjects.Accounts.First(a => a.Id == OperationsTestVendor.ACCOUNT_ID);
+        var info = new PositionInfoDataObject();
+
+        info.Recalculate(symbol, account);
+
+        Assert.Equal(1, info.NetQty);
+        Assert.Equal(100, info.AverageOpenPrice);
+        Assert.True(info.AllInLong);
+        Assert.Equal(1, info.PositionsCount);
     }
 }
