@@ -20,6 +20,6 @@ public partial class DepthOfMarket
         => (levels ?? Enumerable.Empty<Level2Quote>())
             .Where(l => !l.Closed && !double.IsNaN(l.Price))
             .GroupBy(l => l.Price)
-            .Select(g => new Level2Item { Price = g.Key, Size = g.Sum(l => l.Size), QuoteTime = g.Max(l => l.Time), MMID = g.Count() == 1 ? g.First().Id : null })
+            .Select(g => new Level2Item { Price = g.Key, Size = g.Sum(l => l.Size), QuoteTime = g.Max(l => l.Time), MMID = g.Count() == 1 ? g.First().Id : null, NumberOrders = g.Count() })
             .Where(l => l.Size > 0);
 }

@@ -19,6 +19,7 @@ namespace TradingPlatform.BusinessLayer
     {
         None,
         ByPriceLVL = None,
+        Exact = None, // the DOM ladder model (h/scalper): the book's own price levels
     }
 
     public partial class DepthOfMarket

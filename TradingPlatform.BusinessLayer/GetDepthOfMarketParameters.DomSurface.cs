@@ -30,7 +30,7 @@ namespace TradingPlatform.BusinessLayer
 
             static Level2Item[] Group(Level2Item[] levels, Func<double, double> round) => levels
                 .GroupBy(l => Math.Round(round(l.Price), 10))
-                .Select(g => new Level2Item { Price = g.Key, Size = g.Sum(l => l.Size) })
+                .Select(g => new Level2Item { Price = g.Key, Size = g.Sum(l => l.Size), NumberOrders = g.Sum(l => l.NumberOrders), QuoteTime = g.Max(l => l.QuoteTime), MMID = g.Count() == 1 ? g.First().MMID : null, DetailedLevels = g.Count() > 1 ? g.ToArray() : null })
                 .ToArray();
 
             collections.Bids = Group(collections.Bids, p => Math.Floor(p / tickSize + 1e-9) * tickSize).OrderByDescending(l => l.Price).ToArray();

@@ -29,4 +29,5 @@ public enum SettingItemValueChangingBehavior
     Disallow = Forbidden, // 046's historical symbol settings: its owner applies the values (h/sessions)
     Interval = OnLostFocus, // 046's price statistic filter: applied when the editing ends (h/tpo)
     Int100Behavior = OnLostFocus, // the forward curve's contract count (an integer editor): applied when the editing ends (h/fwd)
+    ByEndEditWithCaptionChanging = OnLostFocus, // the DOM ladder model (h/scalper): applied when editing ends
 }

@@ -77,4 +77,7 @@ public enum VisibilityMode
     Debug = HiddenInGUI,
     UserModeOnly = Visible, // 046's option analytics panel (h/optmain): its settings shown to the user
     AccountManagementHidden = Visible, // the scalper position info (h/scalper): shown in its own settings, not in account management
+    // the DOM ladder model (h/scalper): settings shown in the trading platform / in the trade settings
+    TradePlatform = Visible,
+    TradeSettings = Visible,
 }

@@ -5,6 +5,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 	using System.Linq;
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.BusinessLayer.Utils;
+	using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 	using TradingPlatform.PresentationLayer.Plugins;
 	using TradingPlatform.PresentationLayer.Plugins.Renderers.LadderView.Model;
 	using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;

@@ -1,0 +1,290 @@
+// The DOM ladder model's (DOMDataModelBase) helpers absent from the repository, written from its calls: the recent
+// trades' cumulative levels, the book's liquidity changes, the position-in-queue calculator, the session high/low
+// reader, the VWAP reader and the settings group ids.
+namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
+{
+    using System;
+    using System.Collections.Concurrent;
+    using System.Collections.Generic;
+    using System.Linq;
+    using System.Threading.Tasks;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.PresentationLayer.Plugins;
+    using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
+    using TradingPlatform.PresentationLayer.Renderers.Chart;
+
+    /// <summary>The ids of the model's settings groups.</summary>
+    internal static class ChartsIds
+    {
+        public const string RecentCumulativeLevelsCache = nameof(RecentCumulativeLevelsCache);
+        public const string LiquidityChanges = nameof(LiquidityChanges);
+        public const string VwapIndicator = nameof(VwapIndicator);
+    }
+
+    /// <summary>Base of the caches that follow the model's symbol.</summary>
+    internal abstract class SymbolCacheBase : IDisposable
+    {
+        private Symbol symbol;
+
+        public Symbol CurrentSymbol
+        {
+            get => symbol;
+            set
+            {
+                if (symbol != null)
+                    symbol.NewLast -= OnLast;
+                symbol = value;
+                Clear();
+                if (symbol != null)
+                    symbol.NewLast += OnLast;
+            }
+        }
+
+        public virtual IList<SettingItem> Settings { get => new List<SettingItem>(); set { } }
+
+        protected virtual void OnLast(Symbol symbol, Last last) { }
+
+        protected abstract void Clear();
+
+        /// <summary>Called on the model's timer.</summary>
+        public virtual void UpdateCache() { }
+
+        public void Dispose() => CurrentSymbol = null;
+    }
+
+    /// <summary>The volumes traded at each price since the symbol was set (or the cache reset), split by aggressor side.</summary>
+    internal class RecentCumulativeLevelsCache : SymbolCacheBase
+    {
+        private readonly DOMDataModelBase model;
+        private readonly ConcurrentDictionary<double, (double Buy, double Sell)> levels = new();
+
+        public DeltaCalculationTypeWithDefault DeltaCalculation { get; set; }
+
+        public RecentCumulativeLevelsCache(DOMDataModelBase model, DeltaCalculationTypeWithDefault deltaCalculation)
+        {
+            this.model = model;
+            DeltaCalculation = deltaCalculation;
+        }
+
+        protected override void OnLast(Symbol symbol, Last last)
+        {
+            if (double.IsNaN(last.Price) || double.IsNaN(last.Size))
+                return;
+            bool buy = last.AggressorFlag == AggressorFlag.Buy;
+            levels.AddOrUpdate(last.Price, _ => buy ? (last.Size, 0) : (0, last.Size),
+                (_, v) => buy ? (v.Buy + last.Size, v.Sell) : (v.Buy, v.Sell + last.Size));
+        }
+
+        public bool TryGetLevel(double price, out (double Buy, double Sell) level) => levels.TryGetValue(price, out level);
+
+        protected override void Clear() => levels.Clear();
+    }
+
+    /// <summary>The size added to and taken from each book level since the symbol was set, from the rows the model builds.</summary>
+    internal class LiquidityChangesCache : SymbolCacheBase
+    {
+        private readonly DOMDataModelBase model;
+        private readonly ConcurrentDictionary<(ScalperDataItemType, double), double> lastSizes = new();
+        private readonly ConcurrentDictionary<(ScalperDataItemType, double), (double Added, double Removed)> changes = new();
+
+        public LiquidityChangesCache(DOMDataModelBase model) => this.model = model;
+
+        public void AddItem(ScalperDataItemBase item)
+        {
+            var key = (item.Type, item.Price);
+            if (lastSizes.TryGetValue(key, out var previous) && previous != item.Size)
+            {
+                double delta = item.Size - previous;
+                changes.AddOrUpdate(key, _ => delta > 0 ? (delta, 0) : (0, -delta),
+                    (_, v) => delta > 0 ? (v.Added + delta, v.Removed) : (v.Added, v.Removed - delta));
+            }
+            lastSizes[key] = item.Size;
+        }
+
+        public bool TryGetChange(ScalperDataItemType type, double price, out (double Added, double Removed) change) => changes.TryGetValue((type, price), out change);
+
+        protected override void Clear()
+        {
+            lastSizes.Clear();
+            changes.Clear();
+        }
+    }
+
+    internal enum PositionInQueueType
+    {
+        None,
+        MaxVolume,
+        AverageVolume,
+        MedianVolume,
+        RealOrdersVolume,
+        MicroPrice,
+    }
+
+    internal enum PositionInQueueDisplayingType
+    {
+        Column,
+        Indicator,
+    }
+
+    /// <summary>
+    /// Estimates an order's place in the queue of its price level: the book's size at the price when the order came,
+    /// reduced by the trades at that price since.
+    /// </summary>
+    internal abstract class PositionInQueueCalculatorBase : IDisposable
+    {
+        protected readonly DOMDataModelBase Model;
+
+        public PositionInQueueType Type { get; }
+
+        protected PositionInQueueCalculatorBase(PositionInQueueType type, DOMDataModelBase model)
+        {
+            Type = type;
+            Model = model;
+        }
+
+        /// <summary>The calculator of a type (none for None).</summary>
+        public static PositionInQueueCalculatorBase Create(PositionInQueueType type, DOMDataModelBase model)
+            => type == PositionInQueueType.None ? null : new PositionInQueueCalculator(type, model);
+
+        public abstract double GetVolumeAhead(Order order);
+
+        public virtual void Dispose() { }
+    }
+
+    internal class PositionInQueueCalculator : PositionInQueueCalculatorBase
+    {
+        private readonly ConcurrentDictionary<string, double> ahead = new();
+
+        public PositionInQueueCalculator(PositionInQueueType type, DOMDataModelBase model) : base(type, model)
+        {
+            if (model.Symbol != null)
+                model.Symbol.NewLast += OnLast;
+        }
+
+        public override double GetVolumeAhead(Order order)
+        {
+            if (order?.Symbol == null)
+                return double.NaN;
+            return ahead.GetOrAdd(order.Id, _ =>
+            {
+                var book = order.Symbol.DepthOfMarket.GetDepthOfMarketAggregatedCollections();
+                var side = order.Side == Side.Buy ? book.Bids : book.Asks;
+                return side.FirstOrDefault(l => l.Price == order.Price)?.Size ?? 0;
+            });
+        }
+
+        private void OnLast(Symbol symbol, Last last)
+        {
+            foreach (var order in Core.Instance.Orders.Where(o => o.Symbol == symbol && o.Price == last.Price))
+                if (ahead.TryGetValue(order.Id, out var volume))
+                    ahead[order.Id] = Math.Max(0, volume - last.Size);
+        }
+
+        public override void Dispose()
+        {
+            if (Model.Symbol != null)
+                Model.Symbol.NewLast -= OnLast;
+        }
+    }
+
+    /// <summary>The high and low of the symbol's current day, read from its minute history and kept up with its trades.</summary>
+    internal class SessionHighLowReaderBySession : IDisposable
+    {
+        public ISessionsContainer SessionsContainer { get; set; }
+        public Symbol Symbol { get; set; }
+        public bool Enable { get; set; }
+        public ChartHistoryType HistoryType { get; set; } = ChartHistoryType.Default;
+        public bool NoData { get; private set; } = true;
+        public double CurrentHigh { get; private set; } = double.NaN;
+        public double CurrentLow { get; private set; } = double.NaN;
+
+        public Task ReloadAsync() => Task.Run(() =>
+        {
+            var symbol = Symbol;
+            NoData = true;
+            CurrentHigh = CurrentLow = double.NaN;
+            if (!Enable || symbol == null)
+                return;
+            try
+            {
+                var type = HistoryType switch
+                {
+                    ChartHistoryType.ByBid => BusinessLayer.HistoryType.Bid,
+                    ChartHistoryType.Default => symbol.HistoryType,
+                    _ => BusinessLayer.HistoryType.Last,
+                };
+                var history = symbol.GetHistory(Period.MIN1, type, DateTime.UtcNow.Date);
+                var bars = Enumerable.Range(0, history?.Count ?? 0).Select(i => history[i, SeekOriginHistory.Begin]).OfType<HistoryItemBar>().ToList();
+                if (bars.Count > 0)
+                {
+                    CurrentHigh = bars.Max(b => b.High);
+                    CurrentLow = bars.Min(b => b.Low);
+                    NoData = false;
+                }
+            }
+            catch
+            {
+                // no history: the model shows the symbol's own high and low
+            }
+        });
+
+        /// <summary>Widens the range with the symbol's last price.</summary>
+        public void UpdateCurrentSessionHighLow()
+        {
+            var last = Symbol?.Last ?? double.NaN;
+            if (!Enable || NoData || double.IsNaN(last))
+                return;
+            if (last > CurrentHigh) CurrentHigh = last;
+            if (last < CurrentLow) CurrentLow = last;
+        }
+
+        public void Dispose() => Symbol = null;
+    }
+
+    /// <summary>The volume-weighted average price of the symbol's trades since it was set.</summary>
+    internal class VWapIndicatorDataReader : SymbolCacheBase
+    {
+        private readonly DOMDataModelBase model;
+        private double volume, turnover;
+
+        public VWapIndicatorDataReader(DOMDataModelBase model) => this.model = model;
+
+        public void CreateIndicators() { }
+
+        /// <summary>Called on the model's timer (the VWAP follows each trade as it comes).</summary>
+        public void Update() { }
+
+        public bool IsLoading => false;
+
+        /// <summary>The VWAP rounded to the symbol's tick (NaN before the first trade).</summary>
+        public double CurrentVwap => volume > 0 && CurrentSymbol != null ? CurrentSymbol.RoundPriceToTickSize(turnover / volume) : double.NaN;
+
+        protected override void OnLast(Symbol symbol, Last last)
+        {
+            if (double.IsNaN(last.Price) || double.IsNaN(last.Size) || last.Size <= 0)
+                return;
+            lock (this)
+            {
+                volume += last.Size;
+                turnover += last.Price * last.Size;
+            }
+        }
+
+        protected override void Clear()
+        {
+            lock (this)
+                volume = turnover = 0;
+        }
+    }
+}
+
+namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
+{
+    /// <summary>Hidden string holder the DOM model reads its high/low source captions from (texts absent: markers).</summary>
+    internal static class AppPLuginStrings
+    {
+        public const string Symbol = "{AppPLuginStrings.Symbol}";
+        public const string Session = "{AppPLuginStrings.Session}";
+    }
+
+}
