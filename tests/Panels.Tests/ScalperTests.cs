@@ -2,6 +2,7 @@ using System.Reflection;
 using Platform.Renderers.LadderView.Model;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.LadderView.Model;
 using TradingPlatform.PresentationLayer.Renderers.LadderView.Renderers.PositionIfoRenderer;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
@@ -15,6 +16,8 @@ public class ScalperTestVendor : Vendor
     public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
 
     public void SendSymbol(string id) => this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.5, HistoryType = HistoryType.BidAsk });
+
+    public void SendQuote(string id, double bid, double ask) => this.PushMessage(new Quote(id, bid, 1, ask, 1, DateTime.UtcNow));
 
     public void SendBook(string id, (double Price, double Size)[] bids, (double Price, double Size)[] asks)
     {
@@ -79,5 +82,30 @@ public class ScalperTests
         Assert.Equal(100, info.AverageOpenPrice);
         Assert.True(info.AllInLong);
         Assert.Equal(1, info.PositionsCount);
+    }
+
+    private class NoTradeObjects : IShowInSpread
+    {
+        public ICollection<double> GetTradeObjectsPrices() => new List<double>();
+    }
+
+    // The DOM ladder's model lays the book out by price from the window top: each row's side, size and the side's
+    // cumulative size from the best price.
+    [Fact]
+    public void Dom_model_builds_price_levels_with_sizes_and_cumulative_sizes()
+    {
+        var (vendor, symbol) = Market("DOM1");
+        vendor.SendQuote("DOM1", 99.5, 100);
+        vendor.SendBook("DOM1", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
+        var model = new DOMDataModelBase(new NoTradeObjects()) { Symbol = symbol, Height = 400 };
+        model.ResetScale();
+
+        model.RecalculateItems();
+
+        var rows = model.Items.Where(i => i.Size > 0).ToDictionary(i => i.Price);
+        Assert.Equal((ScalperDataItemType.Ask, 2d, 2d), (rows[100].Type, rows[100].Size, rows[100].CumulativeSize));
+        Assert.Equal((ScalperDataItemType.Ask, 4d, 6d), (rows[100.5].Type, rows[100.5].Size, rows[100.5].CumulativeSize));
+        Assert.Equal((ScalperDataItemType.Bid, 7d, 10d), (rows[99].Type, rows[99].Size, rows[99].CumulativeSize));
+        Assert.Equal(100, model.CurrentAsk);
     }
 }
