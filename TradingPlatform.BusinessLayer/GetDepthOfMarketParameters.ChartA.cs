@@ -23,6 +23,7 @@ namespace TradingPlatform.BusinessLayer
         PriceBased,
         TickBased,
         ByPrice = PriceBased, // 046's order flow surface renderer
+        Exact = None, // the DOM ladder model (h/scalper): the book's own price levels
     }
 
     public partial class DepthOfMarket

@@ -30,4 +30,5 @@ public enum SettingItemValueChangingBehavior
     Interval = OnLostFocus, // 046's price statistic filter: applied when the editing ends (h/tpo)
     Int100Behavior = OnLostFocus, // the forward curve's contract count (an integer editor): applied when the editing ends (h/fwd)
     RequireApplyingForExecution = WithConfirmation, // the DOM surface's depth alerts: applied when the user confirms (h/domsurface)
+    ByEndEditWithCaptionChanging = OnLostFocus, // the DOM ladder model (h/scalper): applied when editing ends
 }

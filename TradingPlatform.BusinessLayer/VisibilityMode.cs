@@ -85,4 +85,8 @@ public enum VisibilityMode
     Writable = HiddenInGUI,
     Full = Visible,
     READ_ONLY = ReadOnly, // 007's multi-point line drawing (h/chartrest)
+    AccountManagementHidden = Visible, // the scalper position info (h/scalper): shown in its own settings, not in account management
+    // the DOM ladder model (h/scalper): settings shown in the trading platform / in the trade settings
+    TradePlatform = Visible,
+    TradeSettings = Visible,
 }
