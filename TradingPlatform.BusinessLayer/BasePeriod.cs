@@ -17,4 +17,5 @@ public enum BasePeriod
     Custom = 102,
     // the TPO chart's separators (h/chartBE): the bound below which a profile period shows session separators
     Min4 = 103,
+    Hours2 = 104, // 046's screener (h/screener): the 2-hour period its operands' period settings leave out
 }

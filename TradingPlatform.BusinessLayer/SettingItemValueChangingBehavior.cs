@@ -29,4 +29,5 @@ public enum SettingItemValueChangingBehavior
     Disallow = Forbidden, // 046's historical symbol settings: its owner applies the values (h/sessions)
     Interval = OnLostFocus, // 046's price statistic filter: applied when the editing ends (h/tpo)
     Int100Behavior = OnLostFocus, // the forward curve's contract count (an integer editor): applied when the editing ends (h/fwd)
+    RefreshInterface = 500, // 046's screener (h/screener): the auto-scan switch, whose change redraws the settings it shows or hides
 }

@@ -76,4 +76,5 @@ public enum VisibilityMode
     // 046's bind panel (h/bind): its children's relative margins, kept in settings, not shown
     Debug = HiddenInGUI,
     UserModeOnly = Visible, // 046's option analytics panel (h/optmain): its settings shown to the user
+    HiddenInInterface = HiddenInGUI, // 046's screener (h/screener): its saved conditions and watchlist, kept in settings, not shown
 }

@@ -1,21 +1,31 @@
 // Stands in for ScreenerDataModelsLibrary (not served by any registry): the screener operand, parameter and expression
-// models, their enums, and the screener requests and messages that 070_DxFeedVendor uses. Plain data, members its
-// callers use only.
+// models, their enums, and the screener requests and messages that 070_DxFeedVendor and 046's screener panel use. Plain
+// data, members its callers use only.
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using ScreenerDataModelsLibrary.Models.ScreenerOperands;
 
 namespace ScreenerDataModelsLibrary.Enums
 {
-    public enum QScreenerOperandType { Value, Filter, Function }
-    public enum QScreenerOperandValueType { Double, Number, Numeric, Numerical, String, Boolean }
-    public enum QScreenerOperandSide { Undefined, Left, Right }
-    public enum QScreenerParameterType { Number, Float, Enum, Selector }
+    // The members after the first line of each enum are the ones 046's screener panel names (its operand kinds, sides,
+    // parameter kinds and conditions).
+    public enum QScreenerOperandType { Value, Filter, Function,
+        Condition, Parameter }
+    public enum QScreenerOperandValueType { Double, Number, Numeric, Numerical, String, Boolean,
+        Indicator }
+    public enum QScreenerOperandSide { Undefined, Left, Right,
+        LeftOperand, RightOperand, Both }
+    public enum QScreenerParameterType { Number, Float, Enum, Selector,
+        Period, Boolean, Multiselector, String }
     public enum QScreenerExpressionCondition
     {
         Equal, NotEqual, Less, LessOrEqual, Greater, GreaterOrEqual, IsTrue, IsNotTrue,
-        IsMoreThan, IsMoreThanOrEqual, IsLessThan, IsLessThanOrEqual
+        IsMoreThan, IsMoreThanOrEqual, IsLessThan, IsLessThanOrEqual,
+        Higher, CrossAbove, CrossBelow, IsFalse
     }
+
+    /// <summary>How a screener service answered a scan (046's panel shows the scan's end by it).</summary>
+    public enum ScreenerFiltrationMessageResponceType { Success, Timeout, Failure }
 }
 
 namespace ScreenerDataModelsLibrary.Models.ScreenerOperands
@@ -54,7 +64,17 @@ namespace ScreenerDataModelsLibrary.Models.ScreenerOperands
         public QScreenerSelectorItem[] Variants { get; set; }
     }
 
-    public class QScreenerNumberParameter : QScreenerParameter
+    /// <summary>A parameter whose default value has a known type (046 reads period/string, boolean and list defaults).</summary>
+    public class QScreenerParameter<T> : QScreenerParameter
+    {
+        public new T DefaultValue
+        {
+            get => base.DefaultValue is T value ? value : default;
+            set => base.DefaultValue = value;
+        }
+    }
+
+    public class QScreenerNumberParameter : QScreenerParameter<double>
     {
         public double Min { get; set; }
         public double Max { get; set; }
@@ -78,12 +98,14 @@ namespace ScreenerDataModelsLibrary.Models.ScreenerOperands
 
     public class QScreenerExpressionList
     {
-        public List<QScreenerExpression> Expressions { get; set; } = new();
+        public QScreenerExpression[] Expressions { get; set; } = Array.Empty<QScreenerExpression>();
     }
 }
 
 namespace ScreenerDataModelsLibrary
 {
+    using ScreenerDataModelsLibrary.Enums;
+
     public class GetScreenerOperandsRequest : RequestParameters
     {
         public override RequestType Type => RequestType.ExecuteCustom;
@@ -94,22 +116,31 @@ namespace ScreenerDataModelsLibrary
         public override RequestType Type => RequestType.ExecuteCustom;
         public QScreenerExpressionList[] Expressions { get; set; }
         public int ResultsLimit { get; set; }
-        public double Progress { get; set; }
+        /// <summary>The requester's progress reporter, handed back in the answer (046 reports each symbol it resolves).</summary>
+        public IProgress<string> Progress { get; set; }
     }
 
     public class ScreenerOperandsMessage : CustomMessage
     {
-        public override int MessageId => 9101;
+        /// <summary>046's screener listens for the operands under 777 and for scan answers under 778.</summary>
+        public override int MessageId => 777;
         public QScreenerOperand[] Operands { get; set; }
     }
 
-    public class ScreenerFiltrationMessageWithOperandValues : CustomMessage
+    /// <summary>A scan's answer: the request it answers, how it ended and the matching symbols' ids.</summary>
+    public class ScreenerFiltrationMessage : CustomMessage
     {
-        public override int MessageId => 9102;
+        public override int MessageId => 778;
         public long RequestID { get; set; }
+        public ScreenerFiltrationMessageResponceType ResponceType { get; set; }
         public string[] SymbolIDs { get; set; }
+        public IProgress<string> Progress { get; set; }
+    }
+
+    /// <summary>A scan's answer with the values of the operands for each matching symbol.</summary>
+    public class ScreenerFiltrationMessageWithOperandValues : ScreenerFiltrationMessage
+    {
         public string[] OperandNames { get; set; }
         public Dictionary<string, IDictionary<string, object>> OperandValuesBySymbolId { get; set; }
-        public double Progress { get; set; }
     }
 }

@@ -1251,7 +1251,7 @@ namespace ScreenerPanel
 
             // Results are shown only for a ResponseScanPositions reply whose token was not
             // cancelled by a newer scan. Other replies only update the status below.
-            if (runScanResponce.Type == MessageType.ResponseScanPositions && cancelToken.IsCancellationRequested == false)
+            if (runScanResponce.Type == RunScanResponceType.Success && cancelToken.IsCancellationRequested == false)
             {
                 var parameters = new PluginParameters()
                     .Add("PARAMETER", runScanResponce.Symbols.ToArray())

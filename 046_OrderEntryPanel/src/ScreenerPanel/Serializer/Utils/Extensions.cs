@@ -204,9 +204,9 @@ namespace ScreenerPanel.Serializer.Utils
         /// whose value is not a setting list are skipped silently, and the index suffixes are
         /// ignored, so order comes from list order alone.
         /// </summary>
-        internal static ScreenerPanel.Models.ExpressionContainer ToExpressionContainer(this IList<SettingItem> settingItems)
+        internal static global::ScreenerPanel.Models.ExpressionContainer ToExpressionContainer(this IList<SettingItem> settingItems)
         {
-            var container = new ScreenerPanel.Models.ExpressionContainer();
+            var container = new global::ScreenerPanel.Models.ExpressionContainer();
             foreach (var item in settingItems)
             {
                 if (item.Name.Equals("Name"))
@@ -229,7 +229,7 @@ namespace ScreenerPanel.Serializer.Utils
                     {
                         if (expressionListGroup.Value is IList<SettingItem> expressionList)
                         {
-                            var expressions = new ScreenerPanel.Models.ExpressionList();
+                            var expressions = new global::ScreenerPanel.Models.ExpressionList();
                             foreach (var expression in expressionList)
                             {
                                 if (expression.Name.Contains("Expression_"))
@@ -241,7 +241,7 @@ namespace ScreenerPanel.Serializer.Utils
                                             // Every restored expression is a BinaryExpression,
                                             // even one saved without a right operand; its
                                             // Condition and RightOperand then keep their defaults.
-                                            var binaryExpression = new ScreenerPanel.Models.BinaryExpression();
+                                            var binaryExpression = new global::ScreenerPanel.Models.BinaryExpression();
                                             foreach (var exrpItem in expr)
                                             {
                                                 if (exrpItem.Name.Equals("Condition"))
@@ -252,7 +252,7 @@ namespace ScreenerPanel.Serializer.Utils
                                                 {
                                                     if (exrpItem.Value is IList<SettingItem> leftItems)
                                                     {
-                                                        var leftOperand = new ScreenerPanel.Models.ExpressionOperand();
+                                                        var leftOperand = new global::ScreenerPanel.Models.ExpressionOperand();
                                                         foreach (var leftItem in leftItems)
                                                         {
                                                             if (leftItem.Name.Equals("LeftOperandName"))
@@ -278,7 +278,7 @@ namespace ScreenerPanel.Serializer.Utils
                                                 {
                                                     if (exrpItem.Value is IList<SettingItem> rightItems)
                                                     {
-                                                        var rightOperand = new ScreenerPanel.Models.ExpressionOperand();
+                                                        var rightOperand = new global::ScreenerPanel.Models.ExpressionOperand();
                                                         foreach (var rightItem in rightItems)
                                                         {
                                                             if (rightItem.Name.Equals("RightOperandName"))

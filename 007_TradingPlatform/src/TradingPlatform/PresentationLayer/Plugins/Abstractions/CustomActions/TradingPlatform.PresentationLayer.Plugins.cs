@@ -298,6 +298,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions
         Indicator,
         Operand,
         Parameter,
+        // 046's screener (h/screener): a value operand (one compared with a right operand), which its service sends as Parameter
+        Value = Parameter,
     }
     /// <summary>
     /// Adds a right operand and a condition to IExpression. An expression that is not an
