@@ -124,7 +124,9 @@ namespace ScreenerPanel
 
                 return result;
 
-            }, token);
+                // not started with the token: a load or scan superseded before it ran ended the panel's awaiting
+                // (async void) handler with TaskCanceledException; the body answers a cancelled token itself
+            });
         }
 
         public async Task<RunScanResponce> RunScanAsync(IExpressionContainer container, string connectionId, int resultsLimit, CancellationToken token, IProgress<string> progress)
@@ -167,7 +169,9 @@ namespace ScreenerPanel
 
                 return result;
 
-            }, token);
+                // not started with the token: a load or scan superseded before it ran ended the panel's awaiting
+                // (async void) handler with TaskCanceledException; the body answers a cancelled token itself
+            });
         }
 
         private void CustomMessageHandler(CustomMessage message)

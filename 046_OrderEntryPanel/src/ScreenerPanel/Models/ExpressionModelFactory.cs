@@ -12,7 +12,14 @@ namespace ScreenerPanel.Models
     internal class ExpressionModelFactory : IExpressionModelFactory
     {
         private const string DEFAULT_LEFT_OPERAND_NAME = "SymbolLastPriceOperand";
-        private static readonly IEnumerable<ExpressionOperandCondition> availableeOperandConditions;
+        // The conditions the screener service takes (those its converter sends); the list was never set, so the
+        // editor had none to offer and a connection whose rules forbid 'contains' made this throw.
+        private static readonly IEnumerable<ExpressionOperandCondition> availableeOperandConditions = new[]
+        {
+            ExpressionOperandCondition.Higher, ExpressionOperandCondition.GreaterOrEqual, ExpressionOperandCondition.Less,
+            ExpressionOperandCondition.LessOrEqual, ExpressionOperandCondition.CrossAbove, ExpressionOperandCondition.CrossBelow,
+            ExpressionOperandCondition.IsTrue, ExpressionOperandCondition.IsFalse
+        };
 
         private readonly IExpressionDataProvider expressionDataProvider;
 
@@ -36,7 +43,8 @@ namespace ScreenerPanel.Models
                 if (defaultOperand != null)
                 {
                     expression.LeftOperand = defaultOperand.Clone() as IExpressionOperand;
-                    expression.Condition = ExpressionOperandCondition.GreaterThan;
+                    // '>' under the name the converter sends (GreaterThan, the same sign, made every new condition fail the scan)
+                    expression.Condition = ExpressionOperandCondition.Higher;
                     // A custom left operand gets a number operand on the right, so the rule can be
                     // compared at once.
                     if (expression.LeftOperand.OperandType == ExpressionOperandType.Custom)
