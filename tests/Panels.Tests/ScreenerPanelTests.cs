@@ -164,6 +164,16 @@ public class ScreenerPanelTests
         Assert.Equal(ScreenerTestVendor.LAST_PRICE, condition.LeftOperand.Name);
         Assert.Equal(ExpressionOperandCondition.Higher, condition.Condition);
         Assert.Equal(120.5, condition.RightOperand.Settings.GetItemByName("Value").Value);
+
+        // its saved condition sets too, kept in the panel's general settings
+        var cache = ScreenerManager.Instance.ContainersCache;
+        string name = "Above " + Guid.NewGuid().ToString("N")[..6];
+        Assert.True(cache.AddContainer(name, new ExpressionModelFactory(manager).GetCopy(manager.ExpressionContainer)));
+        var general = ScreenerPanel.ScreenerPanel.GeneralSettings;
+        cache.RemoveContainer(name);
+        ScreenerPanel.ScreenerPanel.GeneralSettings = general;
+        var set = cache.Cache.Single(c => c.Name == name);
+        Assert.Equal(120.5, ((IBinaryExpression)set.ExpressionLists[0].Expressions[0]).RightOperand.Settings.GetItemByName("Value").Value);
     }
 
     /// <summary>Mended: the editor's conditions were never set (none to offer; on a connection that forbids 'contains'
