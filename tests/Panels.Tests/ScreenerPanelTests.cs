@@ -138,11 +138,15 @@ public class ScreenerPanelTests
 
         // behind the licence: the scan the Run button makes, its answer given to the watchlist as the panel gives it
         var response = ScreenerManager.Instance.RunScanAsync(container, connection.Id, 10, CancellationToken.None, new Progress<string>()).Result;
-        watchlist.Populate(new PluginParameters().Add("PARAMETER", response.Symbols.ToArray()).Add("ClearTable", false));
+        watchlist.Populate(new PluginParameters().Add("PARAMETER", response.Symbols.ToArray()).Add("ClearTable", false)
+            .Add("OperandNames", response.OperandValues.OperandNames.ToArray()).Add("OperandValuesBySymbolId", response.OperandValues.OperandValuesBySymbol));
 
         Assert.Equal(new[] { "SCR_HIGH", "SCR_TOP" }, response.Symbols.Select(s => s.Id).OrderBy(s => s));
         Assert.True(SpinWait.SpinUntil(() => watchlist.Table.RowsArray.Count(r => r.item?.CurrentSymbol != null) == 2, 5000));
         Assert.Equal(new[] { "SCR_HIGH", "SCR_TOP" }, watchlist.Table.RowsArray.Select(r => r.item?.CurrentSymbol?.Id).Where(i => i != null).OrderBy(i => i));
+        // and the service's values of the operand in a column of their own
+        var column = watchlist.Table.columns.OfType<TradingPlatform.PresentationLayer.Renderers.Table.TableColumnCustom>().Single(c => c.HeaderText == ScreenerTestVendor.LAST_PRICE);
+        Assert.Equal("250", column.GetCellValue(watchlist.Table.RowsArray.First(r => r.item?.CurrentSymbol?.Id == "SCR_TOP")).Item2);
     }
 
     /// <summary>The panel's saved conditions come back on a new panel once its connection's operands load. Mended on
