@@ -17,6 +17,7 @@ public class ScreenerTestVendor : Vendor
 {
     public const string VENDOR_NAME = "Panels screener vendor";
     public const string LAST_PRICE = "SymbolLastPriceOperand";
+    public const string IN_LIST = "SymbolIdCollectionOperand";
     private readonly Dictionary<string, double> lastPrices = new();
 
     public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
@@ -36,12 +37,14 @@ public class ScreenerTestVendor : Vendor
     {
         if (parameters is GetScreenerOperandsRequest)
             this.PushMessage(new ScreenerOperandsMessage { Operands = new[] { new QScreenerOperand { Name = LAST_PRICE, Title = "Last price", Group = "Price",
-                OperandType = QScreenerOperandType.Parameter, ValueType = QScreenerOperandValueType.Number, Side = QScreenerOperandSide.LeftOperand } } });
+                OperandType = QScreenerOperandType.Parameter, ValueType = QScreenerOperandValueType.Number, Side = QScreenerOperandSide.LeftOperand },
+                new QScreenerOperand { Name = IN_LIST, Title = "In list", Group = "Descriptive",
+                OperandType = QScreenerOperandType.Condition, ValueType = QScreenerOperandValueType.Boolean, Side = QScreenerOperandSide.LeftOperand } } });
         else if (parameters is GetScreenerFilterRequest filter)
         {
             KeyValuePair<string, double>[] matched;
             lock (this.lastPrices)
-                matched = this.lastPrices.Where(p => filter.Expressions.Any(list => list.Expressions.All(e => Holds(e, p.Value)))).Take(filter.ResultsLimit).ToArray();
+                matched = this.lastPrices.Where(p => filter.Expressions.Any(list => list.Expressions.All(e => Holds(e, p.Key, p.Value)))).Take(filter.ResultsLimit).ToArray();
             this.PushMessage(new ScreenerFiltrationMessageWithOperandValues
             {
                 RequestID = filter.RequestId, ResponceType = ScreenerFiltrationMessageResponceType.Success, Progress = filter.Progress,
@@ -51,8 +54,10 @@ public class ScreenerTestVendor : Vendor
         }
     }
 
-    private static bool Holds(QScreenerExpression e, double last)
+    private static bool Holds(QScreenerExpression e, string id, double last)
     {
+        if (e.LeftOperand.Name == IN_LIST)
+            return e.LeftOperand.Parameters.TryGetValue("instrumentIds", out var ids) && ((IEnumerable<string>)ids).Contains(id);
         if (e.LeftOperand.Name != LAST_PRICE || e.RightOperand == null)
             return false;
         double value = double.Parse((string)e.RightOperand.Parameters["Value"], System.Globalization.CultureInfo.InvariantCulture);
@@ -193,5 +198,29 @@ public class ScreenerPanelTests
 
         Assert.Contains(factory.CreateBinaryExpression().Condition, conditions);
         Assert.DoesNotContain(ExpressionOperandCondition.Contains, conditions);
+    }
+
+    /// <summary>Mended: a copy of the symbols-list operand (the one a condition holds) had no name and no parameter
+    /// name, so a scan with it failed.</summary>
+    [Fact]
+    public void A_symbols_list_condition_lists_the_lists_symbols()
+    {
+        var connection = ScreenerTestVendor.Connection();
+        ((ScreenerTestVendor)connection.Vendor).AddSymbol("SCR_L1", 10);
+        ((ScreenerTestVendor)connection.Vendor).AddSymbol("SCR_L2", 20);
+        var list = new SymbolList("Screener " + Guid.NewGuid().ToString("N")[..6], new[] { connection.BusinessObjects.GetSymbol("SCR_L2") });
+        Core.Instance.AddSymbolList(list);
+        var (panel, _) = Open(connection);
+        var manager = CustomSessionsManagerTests.Get<ExpressionManager>(panel, "expressionManager");
+
+        // the operand as the editor adds it (a copy) and sets it to the list
+        var operand = (IExpressionOperand)manager.AvaliableExpressionOperands.First(o => o.Name == ScreenerTestVendor.IN_LIST).Clone();
+        var settings = operand.Settings;
+        settings.GetItemByName("Value").Value = list.Name;
+        operand.Settings = settings;
+        manager.ExpressionContainer.ExpressionLists[0].Expressions.Add(new BinaryExpression { LeftOperand = operand });
+        var response = ScreenerManager.Instance.RunScanAsync(manager.ExpressionContainer, connection.Id, 10, CancellationToken.None, new Progress<string>()).Result;
+
+        Assert.Equal(new[] { "SCR_L2" }, response.Symbols.Select(s => s.Id));
     }
 }

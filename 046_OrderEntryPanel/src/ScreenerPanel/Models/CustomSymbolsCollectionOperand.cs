@@ -37,9 +37,11 @@ namespace ScreenerPanel.Models
             SelectedSymbolList = Core.Instance.SymbolList.FirstOrDefault();
         }
 
-        private CustomSymbolsCollectionOperand(CustomSymbolsCollectionOperand origin)
+        private CustomSymbolsCollectionOperand(CustomSymbolsCollectionOperand origin) : base(origin)
         {
-            // ParameterName is not copied here, so a clone has a null ParameterName.
+            // The clone keeps the origin's name, kind and parameter name (it had none of them, so a condition on a
+            // symbols list, which holds a clone, sent a list under no name and the scan failed).
+            ParameterName = origin.ParameterName;
             SelectedSymbolList = origin.SelectedSymbolList?.Clone() as SymbolList;
         }
 
