@@ -88,7 +88,8 @@ public class ScreenerTestVendor : Vendor
 public class ScreenerPanelTests
 {
     /// <summary>The panel as the host's workspace opens it (initialized, its settings, populated), its screener watchlist
-    /// given by the host, on the screener vendor's connection once its operands are loaded.</summary>
+    /// given by the host, on the screener vendor's connection (chosen in its settings, as a saved panel has it) once its
+    /// operands are loaded.</summary>
     private static (ScreenerPanel.ScreenerPanel Panel, ScreenerWatchlist Watchlist) Open(Connection connection, IList<SettingItem> settings = null)
     {
         var watchlist = TablePanelHost.Open<ScreenerWatchlist>("ScreenerWatchlistPanel");
@@ -99,17 +100,17 @@ public class ScreenerPanelTests
             panel.Initialize();
             panel.PluginState = PluginState.Initialized;
         });
-        if (settings != null)
-            panel.Settings = settings;
+        panel.Settings = settings ?? new List<SettingItem> { new SettingItemString("SelectedConnectionID", connection.Id) };
         panel.PluginState = PluginState.SettingsApplied;
         panel.Populate();
         panel.PluginState = PluginState.BeforeShow;
         panel.Localize();
         Assert.Equal("ScreenerWatchlistPanel", open.Name);
         open.CommandCallback(watchlist);
-        panel.SelectedConnectionId = connection.Id;
-        var manager = CustomSessionsManagerTests.Get<ExpressionManager>(panel, "expressionManager");
-        Assert.True(SpinWait.SpinUntil(() => manager.AvaliableExpressionOperands.Any(o => o.Name == ScreenerTestVendor.LAST_PRICE), 5000));
+        Assert.Equal(connection.Id, panel.SelectedConnectionId);
+        // the editor's operands, set once the panel's load (on the pool here, not the window's thread) has them
+        var context = CustomSessionsManagerTests.Get<TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionControllers.Models.ExpressionContainerViewControllerContext>(panel, "expressionControllerContext");
+        Assert.True(SpinWait.SpinUntil(() => context.AvailableOperands.Any(o => o.Name == ScreenerTestVendor.LAST_PRICE), 5000));
         return (panel, watchlist);
     }
 
@@ -220,6 +221,8 @@ public class ScreenerPanelTests
         operand.Settings = settings;
         manager.ExpressionContainer.ExpressionLists[0].Expressions.Add(new BinaryExpression { LeftOperand = operand });
         var response = ScreenerManager.Instance.RunScanAsync(manager.ExpressionContainer, connection.Id, 10, CancellationToken.None, new Progress<string>()).Result;
+
+        Core.Instance.RemoveSymbolList(list.Name);
 
         Assert.Equal(new[] { "SCR_L2" }, response.Symbols.Select(s => s.Id));
     }
