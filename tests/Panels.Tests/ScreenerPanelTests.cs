@@ -103,7 +103,8 @@ public class ScreenerPanelTests
         panel.Settings = settings ?? new List<SettingItem> { new SettingItemString("SelectedConnectionID", connection.Id) };
         panel.PluginState = PluginState.SettingsApplied;
         panel.Populate();
-        panel.PluginState = PluginState.BeforeShow;
+        // (not moved on to BeforeShow: a shown panel's tables draw on their own threads, and two tables drawing at
+        // once hang Linux's GDI+, see Headless)
         panel.Localize();
         Assert.Equal("ScreenerWatchlistPanel", open.Name);
         open.CommandCallback(watchlist);
