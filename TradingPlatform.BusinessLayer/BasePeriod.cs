@@ -19,4 +19,5 @@ public enum BasePeriod
     Min4 = 103,
     // 046's time frame screen (h/chartpanel): the unit below a second; below Second in order, as its callers compare
     Millisecond = -1,
+    Hours2 = 104, // 046's screener (h/screener): the 2-hour period its operands' period settings leave out
 }

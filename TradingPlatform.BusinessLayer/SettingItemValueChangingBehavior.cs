@@ -31,4 +31,5 @@ public enum SettingItemValueChangingBehavior
     Int100Behavior = OnLostFocus, // the forward curve's contract count (an integer editor): applied when the editing ends (h/fwd)
     RequireApplyingForExecution = WithConfirmation, // the DOM surface's depth alerts: applied when the user confirms (h/domsurface)
     ByEndEditWithCaptionChanging = OnLostFocus, // the DOM ladder model (h/scalper): applied when editing ends
+    RefreshInterface = 500, // 046's screener (h/screener): the auto-scan switch, whose change redraws the settings it shows or hides
 }

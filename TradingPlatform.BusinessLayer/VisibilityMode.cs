@@ -89,4 +89,5 @@ public enum VisibilityMode
     // the DOM ladder model (h/scalper): settings shown in the trading platform / in the trade settings
     TradePlatform = Visible,
     TradeSettings = Visible,
+    HiddenInInterface = HiddenInGUI, // 046's screener (h/screener): its saved conditions and watchlist, kept in settings, not shown
 }
