@@ -84,4 +84,8 @@ public enum VisibilityMode
     Always = Visible,
     Writable = HiddenInGUI,
     Full = Visible,
+    // 046's DOM surface and order flow surface panels (h/dompanel): a group shown as its children (without a row of its
+    // own); settings kept and reachable from scripts, not shown
+    ShowAsChildren = OnlyChildRow,
+    ScriptMode = HiddenInGUI,
 }

@@ -11,7 +11,7 @@ namespace ChartPanel
     using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
     using TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom;
     using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Controller;
-    using TradingPlatform.PresentationLayer.Plugins.Resources;
+    using static TradingPlatform.PresentationLayer.Plugins.Resources; // dompanel: Resources is a class in 007 (Fonts)
     using TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Scopes;
     using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
     using TradingPlatform.PresentationLayer.Renderers;
@@ -272,7 +272,7 @@ namespace ChartPanel
             this.topToolBarRenderer.AddItem(this.quickSettingsButtonItem = new ToolBarRendererButtonItem()
             {
                 ContentType = ToolBarRendererButtonItemContentType.Text,
-                Font = Fonts.UbuntuBold10,
+                Font = Resources.Fonts.UbuntuBold10, // dompanel: the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,

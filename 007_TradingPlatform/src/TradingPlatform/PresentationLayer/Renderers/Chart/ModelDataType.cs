@@ -31,6 +31,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         HideDataWhenRefreshChart,
         // 046's TPO chart panel (h/chartpanel): the history range type it passes at start; the controller applies none
         // (the TPO chart applies its range from its own settings)
-        HistoryAggregationRange
+        HistoryAggregationRange,
+        // 046's order flow surface panel (h/dompanel): a history refresh for the same symbol, account and interval
+        SymbolAccountInterval = 200
     }
 }

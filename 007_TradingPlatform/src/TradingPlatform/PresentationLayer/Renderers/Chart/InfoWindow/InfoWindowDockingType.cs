@@ -7,6 +7,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow
     {
         None,
         Top,
-        Bottom
+        Bottom,
+        // 046's DOM surface panel (h/dompanel): the compact info window docked left (this renderer keeps its template)
+        Left = 10
     }
 }

@@ -1,0 +1,10 @@
+// DOM surface panel (h/dompanel): the chart panel's chart as the DOM surface panel names it (this.Chart).
+using TradingPlatform.PresentationLayer.Renderers.Chart;
+
+namespace ChartPanel
+{
+    public partial class ChartPanel
+    {
+        public Chart Chart => this.chart;
+    }
+}
