@@ -339,6 +339,8 @@ namespace ChartPanel
             // OnTimerTick is static, so every open panel adds its own handler to the same event.
             // Dispose removes it, so a closed panel is no longer kept alive or ticked.
             OnTimerTick += this.OrderFlowSurfacePanelNew_OnTimerTick;
+            // dompanel: the shared timer that raises OnTimerTick was never started, so no panel's surface took in its book
+            asyncTimer ??= new Timer(AsyncTimer, null, TIMER_PERIOD_MS, TIMER_PERIOD_MS);
         }
 
         private void DetailedViewButtonItem_OnMouseClick(ToolBarRendererBaseItem obj)
@@ -898,7 +900,7 @@ namespace ChartPanel
 
         public static List<Hotkey> Hotkeys { get; } = NativeTradingPlatformHotkeys.GetHotkeys("ChartPanel_DOMSurface");
 
-        public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; }
+        public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // dompanel: as ChartPanel's (never made: closing the panel or changing its symbol failed)
 
         protected override Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCacheActive => SettingsForSymbolCache;
 
