@@ -90,4 +90,8 @@ public enum VisibilityMode
     TradePlatform = Visible,
     TradeSettings = Visible,
     HiddenInInterface = HiddenInGUI, // 046's screener (h/screener): its saved conditions and watchlist, kept in settings, not shown
+    // 046's DOM surface and order flow surface panels (h/dompanel): a group shown as its children (without a row of its
+    // own); settings kept and reachable from scripts, not shown
+    ShowAsChildren = OnlyChildRow,
+    ScriptMode = HiddenInGUI,
 }
