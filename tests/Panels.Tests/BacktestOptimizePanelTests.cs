@@ -129,7 +129,7 @@ public class BacktestOptimizePanelTests
         }
     }
 
-    [Fact(Skip = "timing: after the other panel tests in one process a run of an earlier optimization is still listed; passes alone")]
+    [Fact]
     public void Optimize_starts_a_backtest_per_bruteforce_candidate_with_its_value_in_the_strategy_settings_and_stop_ends_it()
     {
         var panel = OpenOnProbe();
@@ -145,6 +145,8 @@ public class BacktestOptimizePanelTests
         var manager = Field<OptimizationManager>(panel, "optimizationManager");
         var holder = Field<BacktestResultsHolder>(panel, "backtestResultsHolder");
         BacktestResult[] runs = Array.Empty<BacktestResult>();
+        // the holder also lists the saved results it loaded (their optimization id reads back as "", not null)
+        var earlier = holder.Results.ToArray();
         try
         {
             Headless.Raise(browser, "start_optimizationtext");
@@ -152,7 +154,7 @@ public class BacktestOptimizePanelTests
             // the brute force gives Period 1, 2 and 3, one backtest each (three run at once by default), tagged with
             // one optimization id. Each run's console would be started by the console client, which here has no
             // Console.StarterNew.exe to start, so the runs end there and the optimization waits for their results.
-            WaitFor(() => (runs = holder.Results.Where(r => r.Metadata.OptimizationId != null).ToArray()).Length == 3, "three runs");
+            WaitFor(() => (runs = holder.Results.Except(earlier).Where(r => !string.IsNullOrEmpty(r.Metadata.OptimizationId)).ToArray()).Length == 3, "three runs");
             Assert.Equal(new[] { 1, 2, 3 }, runs.Select(r => (int)r.StrategySettings.GetItemByName("Period").Value).Order());
             Assert.Single(runs.Select(r => r.Metadata.OptimizationId).Distinct());
             Assert.Equal(OptimizationState.Processing, manager.State);

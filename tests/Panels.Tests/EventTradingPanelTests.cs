@@ -1,6 +1,7 @@
 using System.Reflection;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Level1Bar;
 using TradingPlatform.PresentationLayer.Renderers.Table;
 
@@ -67,8 +68,10 @@ public class EventTradingPanelTests
         connection.Connect();
         var vendor = (BinaryTestVendor)connection.Vendor;
         vendor.List();
-        var panel = TablePanelHost.Open<EventTradingPanel.EventTradingPanel>("EventTradingPanel");
-        panel.CurrentSymbol = connection.BusinessObjects.GetSymbol(BinaryTestVendor.UNDERLIER);
+        // opened on the underlier, as the host opens a panel on a symbol: without it the panel takes the core's first
+        // symbol (another test's, MinLot 0.01) and keeps that lot as its order quantity, below the strikes' MinLot 1
+        var panel = TablePanelHost.Open<EventTradingPanel.EventTradingPanel>("EventTradingPanel",
+            new PluginParameters(PluginSettingsPredefinedKeys.SymbolParameter, connection.BusinessObjects.GetSymbol(BinaryTestVendor.UNDERLIER)));
         return (panel, vendor, connection);
     }
 
@@ -101,7 +104,7 @@ public class EventTradingPanelTests
 
     // Each strike of the binary series is a row ("settles above K?"): "Yes" is its call, "No" its put, and the Yes button
     // buys the call through the core (the panel had passed the pair to the row the other way round).
-    [Fact(Skip = "fails after the other panel tests in one process (no order reaches the vendor; cause not found yet); passes alone")]
+    [Fact]
     public void A_strikes_yes_button_buys_its_call_through_the_core()
     {
         var (panel, vendor, connection) = Open();
