@@ -38,7 +38,13 @@ public class PanelTests
         Assert.Contains("FxCellPanel", panels.Keys);
         Assert.Contains("BreakevenParametersPlugin", panels.Keys);
         foreach (var info in panels.Values)
-            Assert.IsType(info.Type, info.CreatePlugin());
+        {
+            var plugin = info.CreatePlugin();
+            Assert.IsType(info.Type, plugin);
+            // made and never initialised: its timers (e.g. the option desk's auto-centre, whose tick needs what Initialize
+            // makes) must not fire later in this process; what only Initialize makes is absent for its Dispose
+            try { plugin.Dispose(); } catch (Exception) { }
+        }
     }
 
     [Fact]
