@@ -43,4 +43,7 @@ public enum NettingType
     PartialNetting = 140,
     // the scalper position info (h/scalper): netting off, long and short legs side by side
     Off = MultiPosition,
+    // 023's WOO X trading vendor (h/wooxtrade): one-way mode nets per symbol, hedge mode keeps a position per side
+    OnePositionPerSymbol = OnePosition,
+    OnePositionPerSide = MultiPosition,
 }

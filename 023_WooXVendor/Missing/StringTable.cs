@@ -7,7 +7,7 @@ namespace WooXVendor
     /// repository: each accessor returns a marker of its own name, decoded nowhere. The trade, ticker and order book
     /// topics are joined to the stream adapter's topic constants that parse those messages (Constants.S38, S41, S34).
     /// </summary>
-    internal static class StringTable
+    internal static partial class StringTable
     {
         internal static string LongPositionSuffix() => "{LongPositionSuffix}";
         internal static string ShortPositionSuffix() => "{ShortPositionSuffix}";

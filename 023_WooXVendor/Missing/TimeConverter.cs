@@ -7,5 +7,9 @@ namespace WooXVendor
     {
         internal static DateTime FromTimestamp(long? timestamp)
             => timestamp.HasValue ? DateTimeOffset.FromUnixTimeMilliseconds(timestamp.Value).UtcDateTime : default;
+
+        /// <summary>A fractional timestamp (the position replies): Unix seconds with their fraction.</summary>
+        internal static DateTime? FromTimestamp(double? timestamp)
+            => timestamp.HasValue ? DateTimeOffset.UnixEpoch.UtcDateTime.AddSeconds(timestamp.Value) : null;
     }
 }

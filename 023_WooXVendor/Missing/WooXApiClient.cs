@@ -5,7 +5,7 @@ namespace WooXVendor
     /// The exchange access the inner vendor is built on (WooXVendor.Connect creates it from the connection's
     /// configuration; WooXMarketDataVendor and the trading vendor take it). Here it holds the public market connector.
     /// </summary>
-    internal class WooXApiClient
+    internal partial class WooXApiClient
     {
         public WooXApiClient(ConnectionConfiguration configuration)
         {

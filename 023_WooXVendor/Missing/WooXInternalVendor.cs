@@ -3,15 +3,14 @@ using WooXVendor.API;
 namespace WooXVendor
 {
     /// <summary>
-    /// The inner vendor WooXVendor.Connect creates and forwards to. The part's trading vendor (WooXTradingVendor, same
-    /// constructor) is left out of this build, so the inner vendor is the market data vendor under the connection's name.
+    /// The inner vendor WooXVendor.Connect creates and forwards to: the part's trading vendor (same constructor) over
+    /// the market data vendor.
     /// </summary>
-    internal class WooXInternalVendor : WooXMarketDataVendor
+    internal class WooXInternalVendor : WooXTradingVendor
     {
         public WooXInternalVendor(WooXApiClient apiClient, WooXPnlBasisPriceType pnlBasisPriceType, WooXPnlPercentCalculationType pnlPercentCalculationType, string connectionName = null)
-            : base(apiClient)
+            : base(apiClient, pnlBasisPriceType, pnlPercentCalculationType, connectionName)
         {
-            this.ConnectionName = connectionName;
         }
     }
 }

@@ -27,7 +27,7 @@ namespace WooXVendor.API
     }
 }
 
-namespace WooXVendor.API
+namespace WooXVendor
 {
     /// <summary>The enum texts the vendor's settings and requests use (the core's Utils extensions, where the part's files look for them).</summary>
     internal static class WooXEnumExtensions

@@ -8,6 +8,9 @@ using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
 using WooXVendor.API;
 using WooXVendor.Common;
+using WooXVendor.Models;
+using WooXVendor.Models.Private;
+using WooXVendor.API.Models;
 
 namespace WooXVendor
 {
@@ -426,7 +429,7 @@ namespace WooXVendor
         public override PnL CalculatePnL(PnLRequestParameters parameters)
         {
             double closePrice;
-            if (parameters.PositionId == null || pnlBasisPriceType != WooXPnlBasisPriceType.MarkPrice || !positionsCache.TryGetPosition(parameters.PositionId, out var position) || !position.MarkPrice.HasValue)
+            if (parameters.PositionId == null || pnlBasisPriceType != WooXPnlBasisPriceType.Mark || !positionsCache.TryGetPosition(parameters.PositionId, out var position) || !position.MarkPrice.HasValue)
             {
                 closePrice = parameters.ClosePrice;
             }
@@ -447,7 +450,7 @@ namespace WooXVendor
             // Sign flips for sell, so a short gains when the close price is below the open price.
             double grossPnL = parameters.Quantity * (closePrice - parameters.OpenPrice) * (parameters.Side == Side.Buy ? 1 : -1);
             double netPnL = grossPnL - totalFee;
-            if (pnlPercentCalculationType == WooXPnlPercentCalculationType.Margin)
+            if (pnlPercentCalculationType == WooXPnlPercentCalculationType.ROE)
             {
                 // GetLeverage ignores symbol and account and returns the spot leverage, or 1 when
                 // it is absent.
@@ -1419,7 +1422,7 @@ namespace WooXVendor
                     var tickers = ((IWooXTickersProvider)apiClient).GetTickers(welvanix.Token, out string error);
                     if (!string.IsNullOrEmpty(error))
                     {
-                        Core.Instance.Loggers.Log(WooXStrings.TickersRefreshError() + error, LoggingLevel.Verbose, ConnectionName);
+                        TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(WooXStrings.TickersRefreshError() + error, LoggingLevel.Verbose, ConnectionName);
                     }
                     else
                     {
@@ -1457,7 +1460,7 @@ namespace WooXVendor
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, WooXStrings.TickersRefreshError(), LoggingLevel.Verbose, ConnectionName);
+                TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, WooXStrings.TickersRefreshError(), LoggingLevel.Verbose, ConnectionName);
             }
         }
 
@@ -1724,7 +1727,7 @@ namespace WooXVendor
                     // conversion in PlaceRegularOrder. The shown price is the extreme plus the
                     // callback for buys and minus it for sells.
                     openOrder.TrailOffset = (double)((decimal)algoOrder.CallbackValue.Value / (decimal)symbol.QuoteTick.Value);
-                    openOrder.Price = algoOrder.Side == WooXSide.Buy
+                    openOrder.Price = algoOrder.Side == WooXSide.BUY
                         ? (algoOrder.ExtremePrice + algoOrder.CallbackValue).GetValueOrDefault()
                         : (algoOrder.ExtremePrice - algoOrder.CallbackValue).GetValueOrDefault();
                 }

@@ -1,0 +1,310 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+using System.Net.Http;
+using System.Net.WebSockets;
+using System.Security.Cryptography;
+using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using TradingPlatform.BusinessLayer;
+using WooXVendor.API;
+using WooXVendor.Models;
+using WooXVendor.Models.Private;
+
+namespace WooXVendor
+{
+    /// <summary>
+    /// The trading side of the exchange access (WooXTradingVendor's calls): the account's REST requests, signed with the
+    /// connection's key and secret (HMAC-SHA256 of the query or body, '|' and the timestamp, sent as headers), and the
+    /// private stream (TradingWs): authenticated the same way, subscribed to the account's topics, whose messages go to
+    /// the subscribed handlers.
+    /// </summary>
+    internal partial class WooXApiClient : IWooXTickersProvider
+    {
+        internal const string ApiKeyHeader = "x-api-key";
+        internal const string SignatureHeader = "x-api-signature";
+        internal const string TimestampHeader = "x-api-timestamp";
+        internal static readonly string[] PrivateTopics = { "executionreport", "algoexecutionreportv2", "position", "balance", "accountinfo" };
+        private const int PageSize = 500;
+
+        private readonly HttpClient privateHttp = new();
+        private readonly JsonSerializerSettings jsonSettings = new() { NullValueHandling = NullValueHandling.Ignore };
+        private ClientWebSocket privateSocket;
+        private CancellationTokenSource privateStop;
+        private WooXExecutionReportHandler executionReport;
+        private WooXAlgoOrderHandler algoOrder;
+        private WooXPositionHandler position;
+        private WooXBalanceUpdateHandler balanceUpdate;
+        private WooXAccountInfoHandler accountInfo;
+
+        // ---- account ----
+
+        internal WooXAccount GetAccountInfo(CancellationToken token, out string error)
+            => this.Send<WooXRestResponse<WooXAccount>>(HttpMethod.Get, StringTable.AccountInfoPath(), null, token, out error)?.Result;
+
+        /// <summary>The exchange's tokens (the public assets list).</summary>
+        internal WooXTokenInfo[] GetTokens(CancellationToken token, out string error)
+            => this.Connector.GetAssets(token, out error)
+                .Select(a => new WooXTokenInfo { Token = a.Token, BalanceToken = a.BalanceToken, FullName = a.FullName, Decimals = a.Decimals }).ToArray();
+
+        internal WooXBalance[] GetBalances(CancellationToken token, out string error)
+        {
+            var balances = this.Send<WooXRestResponse<WooXBalances>>(HttpMethod.Get, StringTable.BalancesPath(), null, token, out error)?.Result?.Balances;
+            if (balances == null)
+                return Array.Empty<WooXBalance>();
+            foreach (var pair in balances)
+                pair.Value.Token = pair.Key;
+            return balances.Values.ToArray();
+        }
+
+        internal WooXPosition[] GetPositions(CancellationToken token, out string error)
+            => this.Send<WooXRestResponse<WooXPosition[]>>(HttpMethod.Get, StringTable.PositionsPath(), null, token, out error)?.Result ?? Array.Empty<WooXPosition>();
+
+        internal bool SetAccountMode(WooXAccountMode mode, CancellationToken token, out string error)
+            => this.Send<WooXResponseData>(HttpMethod.Post, StringTable.AccountModePath(), new { accountMode = mode }, token, out error)?.IsSuccess == true;
+
+        internal bool SetPositionMode(WooXAccountPositionMode mode, CancellationToken token, out string error)
+            => this.Send<WooXResponseData>(HttpMethod.Post, StringTable.PositionModePath(), new { positionMode = mode }, token, out error)?.IsSuccess == true;
+
+        internal bool SetLeverage(double leverage, CancellationToken token, out string error)
+            => this.Send<WooXResponseData>(HttpMethod.Post, StringTable.LeveragePath(), new { leverage }, token, out error)?.IsSuccess == true;
+
+        public WooXTickerInfo[] GetTickers(CancellationToken token, out string error)
+            => this.Send<WooXRestResponse<WooXTickerInfo[]>>(HttpMethod.Get, StringTable.TickersPath(), null, token, out error)?.Result ?? Array.Empty<WooXTickerInfo>();
+
+        internal bool TryGetQuote(WooXSymbol symbol, out WooXQuote quote) => this.Connector.TryGetLastQuote(symbol, out quote);
+
+        // ---- orders ----
+
+        internal WooXOrder[] GetOpenOrders(CancellationToken token, out string error)
+            => this.Send<WooXRestResponse<WooXOrder[]>>(HttpMethod.Get, StringTable.OrdersPath(), Query((StringTable.StatusParam(), WooXOrderStatus.Incomplete.GetEnumMember())), token, out error)?.Result ?? Array.Empty<WooXOrder>();
+
+        internal WooXAlgoOrderItem[] GetOpenAlgoOrders(CancellationToken token, out string error)
+            => this.Send<WooXRestResponse<WooXAlgoOrderItem[]>>(HttpMethod.Get, StringTable.AlgoOrdersPath(), Query((StringTable.StatusParam(), WooXOrderStatus.Incomplete.GetEnumMember())), token, out error)?.Result ?? Array.Empty<WooXAlgoOrderItem>();
+
+        internal WooXOrderResponse PlaceOrder(WooXOrderRequest request, CancellationToken token)
+            => this.Send<WooXOrderResponse>(HttpMethod.Post, request.IsAlgoOrder ? StringTable.AlgoOrderPath() : StringTable.OrderPath(), request, token, out _);
+
+        internal WooXResponseData CancelOrder(WooXCancelOrderRequest request, CancellationToken token)
+            => this.Send<WooXResponseData>(HttpMethod.Delete, request.IsAlgoOrderRequest ? StringTable.AlgoOrderPath() : StringTable.OrderPath(),
+                Query((StringTable.SymbolParam(), request.Symbol), (StringTable.OrderIdParam(), request.OrderId)), token, out _);
+
+        internal WooXResponseData CancelAllOrders(WooXCancelOrderRequest request, CancellationToken token)
+            => this.Send<WooXResponseData>(HttpMethod.Delete, StringTable.OrdersPath(), Query((StringTable.SymbolParam(), request.Symbol)), token, out _);
+
+        internal WooXResponseData CancelAllAlgoOrders(WooXCancelOrderRequest request, CancellationToken token)
+            => this.Send<WooXResponseData>(HttpMethod.Delete, StringTable.AlgoOrdersPath(), Query((StringTable.SymbolParam(), request.Symbol)), token, out _);
+
+        // ---- history ----
+
+        internal WooXTradeItem[] GetTradesHistory(DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error)
+            => this.LoadHistory<WooXTradeItem>(StringTable.TradesPath(), from, to, progress, token, out error);
+
+        internal WooXOrder[] GetOrdersHistory(DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error)
+            => this.LoadHistory<WooXOrder>(StringTable.OrdersPath(), from, to, progress, token, out error);
+
+        internal WooXAlgoOrderItem[] GetAlgoOrdersHistory(DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error)
+            => this.LoadHistory<WooXAlgoOrderItem>(StringTable.AlgoOrdersPath(), from, to, progress, token, out error);
+
+        internal WooXAssetHistoryRow[] GetAssetHistory(string balanceToken, WooXAssetHistoryType type, WooXAssetHistoryTokenSide tokenSide, WooXAssetHistoryStatus status, DateTime from, DateTime to, CancellationToken token, out string error)
+            => this.LoadHistory<WooXAssetHistoryRow>(StringTable.AssetHistoryPath(), from, to, null, token, out error,
+                (StringTable.TokenParam(), balanceToken), (StringTable.TypeParam(), type.GetEnumMember()), (StringTable.TokenSideParam(), tokenSide.GetEnumMember()), (StringTable.StatusParam(), status.GetEnumMember()));
+
+        internal WooXInternalTransfer[] GetInternalTransfers(DateTime from, DateTime to, CancellationToken token, out string error)
+            => this.LoadHistory<WooXInternalTransfer>(StringTable.TransfersPath(), from, to, null, token, out error);
+
+        /// <summary>The rows of [from, to], page by page, until a page comes short; progress is the share of the total loaded.</summary>
+        private T[] LoadHistory<T>(string path, DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error, params (string, string)[] filters)
+        {
+            var rows = new List<T>();
+            error = null;
+            for (int page = 1; !token.IsCancellationRequested; page++)
+            {
+                var query = filters.Concat(new[]
+                {
+                    (StringTable.StartTimeParam(), from.ToUnixMilliseconds().ToString(CultureInfo.InvariantCulture)),
+                    (StringTable.EndTimeParam(), to.ToUnixMilliseconds().ToString(CultureInfo.InvariantCulture)),
+                    (StringTable.PageParam(), page.ToString(CultureInfo.InvariantCulture)),
+                    (StringTable.SizeParam(), PageSize.ToString(CultureInfo.InvariantCulture))
+                }).ToArray();
+                var response = this.Send<WooXRestResponse<WooXPagedResponse<T[]>>>(HttpMethod.Get, path, Query(query), token, out error);
+                var result = response?.Result;
+                if (!string.IsNullOrEmpty(error) || result?.Rows == null)
+                    break;
+                rows.AddRange(result.Rows);
+                if (result.Meta != null)
+                    progress?.Invoke(new WooXProgress(result.Meta.ProgressPercent));
+                if (result.Rows.Length < PageSize)
+                    break;
+            }
+            return rows.ToArray();
+        }
+
+        // ---- private stream ----
+
+        internal void Subscribe(WooXExecutionReportHandler handler) => this.executionReport += handler;
+        internal void Subscribe(WooXAlgoOrderHandler handler) => this.algoOrder += handler;
+        internal void Subscribe(WooXPositionHandler handler) => this.position += handler;
+        internal void Subscribe(WooXBalanceUpdateHandler handler) => this.balanceUpdate += handler;
+        internal void Subscribe(WooXAccountInfoHandler handler) => this.accountInfo += handler;
+        internal void Unsubscribe(WooXExecutionReportHandler handler) => this.executionReport -= handler;
+        internal void Unsubscribe(WooXAlgoOrderHandler handler) => this.algoOrder -= handler;
+        internal void Unsubscribe(WooXPositionHandler handler) => this.position -= handler;
+        internal void Unsubscribe(WooXBalanceUpdateHandler handler) => this.balanceUpdate -= handler;
+        internal void Unsubscribe(WooXAccountInfoHandler handler) => this.accountInfo -= handler;
+
+        /// <summary>Opens the private stream, authenticates, subscribes the account's topics and reads it until stopped.</summary>
+        internal void StartPrivateStream(CancellationToken token)
+        {
+            this.StopPrivateStream();
+            var socket = new ClientWebSocket();
+            var stop = CancellationTokenSource.CreateLinkedTokenSource(token);
+            try
+            {
+                socket.ConnectAsync(new Uri(this.Configuration.TradingWs), stop.Token).GetAwaiter().GetResult();
+                var timestamp = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString(CultureInfo.InvariantCulture);
+                this.SendPrivate(socket, new JObject
+                {
+                    ["id"] = "auth",
+                    ["event"] = "auth",
+                    ["params"] = new JObject { ["apikey"] = this.Configuration.ApiKey, ["sign"] = Sign(this.Configuration.SecretKey, "|" + timestamp), ["timestamp"] = timestamp }
+                }, stop.Token);
+                foreach (var topic in PrivateTopics)
+                    this.SendPrivate(socket, new JObject { ["id"] = topic, ["event"] = "subscribe", ["topic"] = topic }, stop.Token);
+            }
+            catch (Exception ex) when (ex is WebSocketException or OperationCanceledException or UriFormatException or ArgumentException)
+            {
+                TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, nameof(StartPrivateStream), LoggingLevel.Error, this.Configuration.ConnectionName);
+                socket.Dispose();
+                stop.Dispose();
+                return;
+            }
+            this.privateSocket = socket;
+            this.privateStop = stop;
+            Task.Run(() => this.ReadPrivate(socket, stop.Token));
+        }
+
+        internal void StopPrivateStream()
+        {
+            this.privateStop?.Cancel();
+            this.privateSocket?.Abort();
+            this.privateSocket?.Dispose();
+            this.privateStop?.Dispose();
+            this.privateSocket = null;
+            this.privateStop = null;
+        }
+
+        private void SendPrivate(ClientWebSocket socket, JObject message, CancellationToken token)
+        {
+            lock (socket)
+                socket.SendAsync(Encoding.UTF8.GetBytes(message.ToString(Formatting.None)), WebSocketMessageType.Text, true, token).GetAwaiter().GetResult();
+        }
+
+        private async Task ReadPrivate(ClientWebSocket socket, CancellationToken token)
+        {
+            var buffer = new byte[16384];
+            var text = new StringBuilder();
+            try
+            {
+                while (!token.IsCancellationRequested && socket.State == WebSocketState.Open)
+                {
+                    var result = await socket.ReceiveAsync(buffer, token);
+                    if (result.MessageType == WebSocketMessageType.Close)
+                        break;
+                    text.Append(Encoding.UTF8.GetString(buffer, 0, result.Count));
+                    if (!result.EndOfMessage)
+                        continue;
+                    var message = text.ToString();
+                    text.Clear();
+                    try
+                    {
+                        this.OnPrivateMessage(socket, JObject.Parse(message), token);
+                    }
+                    catch (Exception ex) when (ex is JsonException or InvalidOperationException or ArgumentException)
+                    {
+                        TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, nameof(ReadPrivate), LoggingLevel.Error, this.Configuration.ConnectionName);
+                    }
+                }
+            }
+            catch (Exception ex) when (ex is WebSocketException or OperationCanceledException or ObjectDisposedException)
+            {
+            }
+        }
+
+        /// <summary>Answers the server's ping; hands a topic's data to the topic's handlers.</summary>
+        private void OnPrivateMessage(ClientWebSocket socket, JObject message, CancellationToken token)
+        {
+            if ((string)message["event"] == "ping")
+            {
+                this.SendPrivate(socket, new JObject { ["event"] = "pong" }, token);
+                return;
+            }
+            var data = message["data"] as JObject;
+            if (data == null)
+                return;
+            switch ((string)message["topic"])
+            {
+                case "executionreport":
+                    this.executionReport?.Invoke(data.ToObject<WooXExecutionReport>());
+                    break;
+                case "algoexecutionreportv2":
+                    this.algoOrder?.Invoke(data.ToObject<WooXAlgoOrder>());
+                    break;
+                case "position":
+                    this.position?.Invoke(data.ToObject<WooXPositionUpdate>());
+                    break;
+                case "balance":
+                    this.balanceUpdate?.Invoke(data.ToObject<WooXBalanceUpdate>());
+                    break;
+                case "accountinfo":
+                    this.accountInfo?.Invoke(data.ToObject<global::WooXVendor.API.Models.WooXAccountInfo>());
+                    break;
+            }
+        }
+
+        // ---- REST ----
+
+        private static (string, string)[] Query(params (string Key, string Value)[] parameters) => parameters.Where(p => p.Value != null).ToArray();
+
+        /// <summary>
+        /// A signed request: GET/DELETE carry their parameters ((key, value) pairs) in the query, POST its object as JSON
+        /// body. A request that fails on the way is an answer with its message.
+        /// </summary>
+        private T Send<T>(HttpMethod method, string path, object parameters, CancellationToken token, out string error) where T : WooXResponseBase, new()
+        {
+            T response;
+            try
+            {
+                var query = parameters is (string, string)[] pairs
+                    ? string.Join("&", pairs.OrderBy(p => p.Item1, StringComparer.Ordinal).Select(p => Uri.EscapeDataString(p.Item1) + "=" + Uri.EscapeDataString(p.Item2)))
+                    : string.Empty;
+                var body = method == HttpMethod.Post ? JsonConvert.SerializeObject(parameters, this.jsonSettings) : null;
+                var url = this.Configuration.RestAPI.TrimEnd('/') + "/" + path + (query.Length > 0 ? "?" + query : string.Empty);
+                var timestamp = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString(CultureInfo.InvariantCulture);
+                using var request = new HttpRequestMessage(method, url);
+                request.Headers.Add(ApiKeyHeader, this.Configuration.ApiKey);
+                request.Headers.Add(TimestampHeader, timestamp);
+                request.Headers.Add(SignatureHeader, Sign(this.Configuration.SecretKey, (body ?? query) + "|" + timestamp));
+                if (body != null)
+                    request.Content = new StringContent(body, Encoding.UTF8, "application/json");
+                using var answer = this.privateHttp.Send(request, token);
+                using var reader = new System.IO.StreamReader(answer.Content.ReadAsStream(token));
+                var text = reader.ReadToEnd();
+                response = JsonConvert.DeserializeObject<T>(text, this.jsonSettings) ?? new T { Message = answer.ReasonPhrase };
+            }
+            catch (Exception ex) when (ex is HttpRequestException or OperationCanceledException or JsonException or UriFormatException or System.IO.IOException)
+            {
+                response = new T { Message = ex.Message };
+            }
+            error = response.FormattedError;
+            return response;
+        }
+
+        private static string Sign(string secret, string text)
+            => Convert.ToHexString(HMACSHA256.HashData(Encoding.UTF8.GetBytes(secret), Encoding.UTF8.GetBytes(text))).ToLowerInvariant();
+    }
+}

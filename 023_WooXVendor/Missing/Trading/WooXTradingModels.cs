@@ -1,0 +1,212 @@
+using System;
+using Newtonsoft.Json;
+using WooXVendor.Models.Private;
+
+namespace WooXVendor.API
+{
+    // The trading side's exchange models, written from WooXTradingVendor's uses (the part's other model generations
+    // bind other keys and lack these members). Keys are the members' names (matched without regard to case); times
+    // are Unix milliseconds.
+
+    /// <summary>What regular orders, stream execution reports and algo orders share.</summary>
+    internal abstract class WooXOrderBase
+    {
+        public string Symbol { get; set; }
+        public string OrderId { get; set; }
+        public WooXOrderType? Type { get; set; }
+        public WooXSide? Side { get; set; }
+        public double? Price { get; set; }
+        public double? Quantity { get; set; }
+        public double? AveragePrice { get; set; }
+        public double? Executed { get; set; }
+        public virtual WooXOrderStatus? Status { get; set; }
+        public string OrderTag { get; set; }
+        [JsonProperty("reduceOnly")]
+        public bool IsReduceOnly { get; set; }
+        public double? Visible { get; set; }
+        public WooXPositionSide? PositionSide { get; set; }
+        public long? Timestamp { get; set; }
+        public DateTime? Time => Timestamp.HasValue ? TimeConverter.FromTimestamp(Timestamp) : null;
+    }
+
+    /// <summary>An execution (a fill): a stream report or a row of the trade history.</summary>
+    internal interface IWooXExecution
+    {
+        string Symbol { get; }
+        string OrderId { get; }
+        WooXOrderType? Type { get; }
+        WooXSide? Side { get; }
+        DateTime? Time { get; }
+        string TradeId { get; }
+        double? ExecutedPrice { get; }
+        double? ExecutedQuantity { get; }
+        string OrderTag { get; }
+        double? Fee { get; }
+        string FeeAsset { get; }
+    }
+
+    /// <summary>A regular order of the order lists (open orders, orders history).</summary>
+    internal class WooXOrder : WooXOrderBase
+    {
+    }
+
+    /// <summary>The private stream's report of a regular order's change (with its fill, where it filled).</summary>
+    internal class WooXExecutionReport : WooXOrderBase, IWooXExecution
+    {
+        public string TradeId { get; set; }
+        public double? ExecutedPrice { get; set; }
+        public double? ExecutedQuantity { get; set; }
+        public double? Fee { get; set; }
+        public string FeeAsset { get; set; }
+    }
+
+    /// <summary>An algo order (stop, take-profit/stop-loss, trailing, positional TP/SL) with its child legs.</summary>
+    internal class WooXAlgoOrderItem : WooXOrderBase
+    {
+        public WooXAlgoOrderType? AlgoType { get; set; }
+        public WooXAlgoOrderItem[] ChildOrders { get; set; }
+        public double? TriggerPrice { get; set; }
+        public double? CallbackValue { get; set; }
+        public double? ExtremePrice { get; set; }
+        public bool IsActivated { get; set; }
+        public double? ActivatedPrice { get; set; }
+        public string RootAlgoOrderId { get; set; }
+    }
+
+    /// <summary>The private stream's report of an algo order's change (with its fill, where it filled).</summary>
+    internal class WooXAlgoOrder : WooXAlgoOrderItem, IWooXExecution
+    {
+        public string TradeId { get; set; }
+        public double? ExecutedPrice { get; set; }
+        public double? ExecutedQuantity { get; set; }
+        public double? Fee { get; set; }
+        public string FeeAsset { get; set; }
+    }
+
+    /// <summary>A row of the account's trade history.</summary>
+    internal class WooXTradeItem : IWooXExecution
+    {
+        [JsonProperty("id")]
+        public string TradeId { get; set; }
+        public string Symbol { get; set; }
+        public string OrderId { get; set; }
+        public WooXOrderType? Type { get; set; }
+        public WooXSide? Side { get; set; }
+        public double? ExecutedPrice { get; set; }
+        public double? ExecutedQuantity { get; set; }
+        public string OrderTag { get; set; }
+        public double? Fee { get; set; }
+        public string FeeAsset { get; set; }
+        public long? Timestamp { get; set; }
+        public DateTime? Time => Timestamp.HasValue ? TimeConverter.FromTimestamp(Timestamp) : null;
+    }
+
+    /// <summary>The account (WooXAccountInfo's settings and fee rates, the account id and alias).</summary>
+    internal class WooXAccount : global::WooXVendor.API.Models.WooXAccountInfo
+    {
+    }
+
+    /// <summary>A token's balance; TotalInUSD is filled by the vendor from its cross rates.</summary>
+    internal class WooXBalance
+    {
+        public string Token { get; set; }
+        public double? Holding { get; set; }
+        public double? Frozen { get; set; }
+        public double? AvailableBalance => Holding.HasValue ? Holding - (Frozen ?? 0) : null;
+        [JsonIgnore]
+        public double? TotalInUSD { get; set; }
+    }
+
+    /// <summary>The private stream's balance message (it only makes the balances be read again).</summary>
+    internal class WooXBalanceUpdate
+    {
+        [JsonProperty("balances")]
+        public System.Collections.Generic.IDictionary<string, WooXBalance> Balances { get; set; }
+    }
+
+    /// <summary>A position of the private stream.</summary>
+    internal class WooXPositionUpdate : WooXPosition
+    {
+    }
+
+    /// <summary>A token of the exchange's token list (the public assets list).</summary>
+    internal class WooXTokenInfo : WooXAsset
+    {
+    }
+
+    /// <summary>A symbol's ticker: close and mark price (the vendor's cross rates and position mark prices).</summary>
+    internal class WooXTickerInfo
+    {
+        public string Symbol { get; set; }
+        [JsonProperty("close")]
+        public double? ClosePrice { get; set; }
+        public double? MarkPrice { get; set; }
+    }
+
+    /// <summary>A row of the asset history report.</summary>
+    internal class WooXAssetHistoryRow
+    {
+        public string Id { get; set; }
+        public string ExternalId { get; set; }
+        public string AppId { get; set; }
+        public string TxId { get; set; }
+        public string Token { get; set; }
+        public string Target { get; set; }
+        public string Source { get; set; }
+        public string Type { get; set; }
+        public string TokenSide { get; set; }
+        public string Status { get; set; }
+        public double? Amount { get; set; }
+        public string FeeToken { get; set; }
+        public double? FeeAmount { get; set; }
+        public long? CreatedTimestamp { get; set; }
+        public long? UpdatedTimestamp { get; set; }
+        public DateTime? CreatedTime => CreatedTimestamp.HasValue ? TimeConverter.FromTimestamp(CreatedTimestamp) : null;
+        public DateTime? UpdatedTime => UpdatedTimestamp.HasValue ? TimeConverter.FromTimestamp(UpdatedTimestamp) : null;
+    }
+
+    /// <summary>A row of the internal transfers report.</summary>
+    internal class WooXInternalTransfer
+    {
+        public string Id { get; set; }
+        public string Token { get; set; }
+        public string Status { get; set; }
+        public double? Amount { get; set; }
+        public string FromAppId { get; set; }
+        public string ToAppId { get; set; }
+        public string FromUser { get; set; }
+        public string ToUser { get; set; }
+        public long? CreatedTimestamp { get; set; }
+        public long? UpdatedTimestamp { get; set; }
+        public DateTime? CreatedTime => CreatedTimestamp.HasValue ? TimeConverter.FromTimestamp(CreatedTimestamp) : null;
+        public DateTime? UpdatedTime => UpdatedTimestamp.HasValue ? TimeConverter.FromTimestamp(UpdatedTimestamp) : null;
+    }
+
+    /// <summary>How far a paged history load is (0..100).</summary>
+    internal class WooXProgress
+    {
+        public WooXProgress(float progressPercent) => this.ProgressPercent = progressPercent;
+
+        public float ProgressPercent { get; }
+    }
+
+    /// <summary>An answer with no data of interest: whether it succeeded and why not.</summary>
+    internal class WooXResponseData : WooXResponseBase
+    {
+        public bool IsSuccess => this.Success;
+    }
+
+    /// <summary>The answer to a placed order: the new order's id.</summary>
+    internal class WooXOrderResponse : WooXResponseData
+    {
+        [JsonProperty("data")]
+        public WooXOrderResult Data { get; set; }
+
+        public string OrderId => this.Data?.OrderId;
+    }
+
+    internal class WooXOrderResult
+    {
+        public string OrderId { get; set; }
+    }
+}
