@@ -13,7 +13,7 @@ using System.Text.Json.Nodes;
 namespace ExchangeServers;
 
 /// <summary>The vendor's wire names the server speaks (REST paths relative to the base address, parameter names, stream texts).</summary>
-public sealed class WooXProtocol
+public sealed partial class WooXProtocol
 {
     public string SymbolsPath { get; init; }
     public string AssetsPath { get; init; }
@@ -40,7 +40,7 @@ public sealed class WooXProtocol
     public string OrderBookTopic { get; init; }
 }
 
-public class WooXServer : LocalServer
+public partial class WooXServer : LocalServer
 {
     private const string TOPICS = "topics";
 
@@ -121,6 +121,8 @@ public class WooXServer : LocalServer
 
     protected override HttpResponseData OnHttp(HttpRequestData request)
     {
+        if (request.Header(ApiKeyHeader) != null)
+            return OnPrivateHttp(request);
         if (request.Method != "GET")
             return Error(404, "not found");
         var path = WebUtility.UrlDecode(request.Path).TrimStart('/');
@@ -212,6 +214,11 @@ public class WooXServer : LocalServer
     {
         var message = JsonNode.Parse(text)!.AsObject();
         var eventName = (string)message["event"];
+        if (session.Path == PrivateStreamPath && eventName != "ping")
+        {
+            OnPrivateMessage(session, message);
+            return;
+        }
         if (eventName == "ping")
         {
             session.Send("{\"event\":\"pong\"}");

@@ -41,7 +41,21 @@ public sealed class WooXFixture : IDisposable
         TopicSeparator = StringTable.TopicSeparator(),
         TradeTopic = StringTable.TradeTopic(),
         TickerTopic = StringTable.TickerTopic(),
-        OrderBookTopic = StringTable.OrderBookTopic()
+        OrderBookTopic = StringTable.OrderBookTopic(),
+        AccountInfoPath = StringTable.AccountInfoPath(),
+        BalancesPath = StringTable.BalancesPath(),
+        OrdersPath = StringTable.OrdersPath(),
+        OrderPath = StringTable.OrderPath(),
+        AlgoOrdersPath = StringTable.AlgoOrdersPath(),
+        AlgoOrderPath = StringTable.AlgoOrderPath(),
+        PositionsPath = StringTable.PositionsPath(),
+        TradesPath = StringTable.TradesPath(),
+        TickersPath = StringTable.TickersPath(),
+        AccountModePath = StringTable.AccountModePath(),
+        PositionModePath = StringTable.PositionModePath(),
+        LeveragePath = StringTable.LeveragePath(),
+        StatusParam = StringTable.StatusParam(),
+        OrderIdParam = StringTable.OrderIdParam()
     };
 
     public WooXServer Server { get; } = new(Protocol);
@@ -53,6 +67,10 @@ public sealed class WooXFixture : IDisposable
         Server.AddSymbol(Perp, 0.5, 0.001, 0.001, 50);
         Server.AddToken("BTC", 8);
         Server.AddToken("USDT", 6);
+        // the account of the keys the connection uses
+        Server.AddApiKey("key-1", "secret-1");
+        Server.SetBalance("BTC", 2);
+        Server.SetBalance("USDT", 10000);
         Server.AddTrade(Spot, HistoryStart.AddSeconds(5), 100, 1, true);
         Server.AddTrade(Spot, HistoryStart.AddSeconds(30), 104, 2, false);
         Server.AddTrade(Spot, HistoryStart.AddSeconds(30), 102, 1, true);
@@ -75,6 +93,7 @@ public sealed class WooXFixture : IDisposable
         settings.Add(new SettingItemString("RestAPI", Server.RestUrl));
         settings.Add(new SettingItemString("HistoricalKlineRestAPI", Server.RestUrl));
         settings.Add(new SettingItemString("MarketWs", Server.StreamUrl));
+        settings.Add(new SettingItemString("TradingWs", Server.PrivateStreamUrl));
         return Core.Instance.Connections.CreateConnection(new ConnectionInfo
         {
             Name = info.Name + " " + Guid.NewGuid().ToString("N"),
