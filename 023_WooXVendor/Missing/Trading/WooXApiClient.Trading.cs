@@ -32,7 +32,7 @@ namespace WooXVendor
         private const int PageSize = 500;
 
         private readonly HttpClient privateHttp = new();
-        private readonly JsonSerializerSettings jsonSettings = new() { NullValueHandling = NullValueHandling.Ignore };
+        private readonly JsonSerializerSettings jsonSettings = new() { NullValueHandling = NullValueHandling.Ignore, ContractResolver = new Newtonsoft.Json.Serialization.CamelCasePropertyNamesContractResolver() };
         private ClientWebSocket privateSocket;
         private CancellationTokenSource privateStop;
         private WooXExecutionReportHandler executionReport;

@@ -91,13 +91,13 @@ namespace WooXVendor
                 return result;
 
             var token = connectRequestParameters.CancellationToken;
-            // The account is read before the error check, so wooXAccount is dereferenced even when
-            // the call reports an error.
+            // The account is read before the error check; a failed call leaves it null, and the
+            // check below then ends the connect with the call's error.
             wooXAccount = apiClient.GetAccountInfo(token, out string error);
             // In SpotFutures mode the futures leverage is taken from the spot leverage field.
             // OnAccountUpdate applies the same mapping, so both paths keep FuturesLeverage in
             // step.
-            if (wooXAccount.AccountMode.GetValueOrDefault() == WooXAccountMode.SpotFutures)
+            if (wooXAccount?.AccountMode.GetValueOrDefault() == WooXAccountMode.SpotFutures)
                 wooXAccount.FuturesLeverage = wooXAccount.SpotLeverage;
 
             if (!string.IsNullOrEmpty(error))

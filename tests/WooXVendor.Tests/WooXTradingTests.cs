@@ -1,0 +1,122 @@
+using TradingPlatform.BusinessLayer;
+
+namespace WooXVendorTests;
+
+/// <summary>
+/// The keyed connection's trading (WooXTradingVendor behind WooXVendor): account and balances, open orders and
+/// positions, placing and cancelling orders, the order updates of the private stream. The vendor's order type ids are
+/// hidden strings: the ids are the markers of their accessors.
+/// </summary>
+[Collection(WooXCollection.Name)]
+public sealed class WooXTradingTests
+{
+    private const string Limit = "{LimitOrderType}";
+    private const string Market = "{MarketOrderType}";
+    private readonly WooXFixture fixture;
+
+    public WooXTradingTests(WooXFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    private CryptoAccount Account => (CryptoAccount)Assert.Single(fixture.Connection.BusinessObjects.Accounts);
+
+    private void WaitForStream() => WooXFixture.WaitFor(() => fixture.Server.PrivateSubscribers("executionreport") > 0, "the private stream");
+
+    [Fact]
+    public void Account_HasTheExchangesAccountAndBalances()
+    {
+        var account = Account;
+        Assert.Equal(fixture.Server.AccountId, account.Id);
+        WooXFixture.WaitFor(() => account.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance > 0), "the balances");
+        var btc = account.Balances.Single(b => b.AssetId == "BTC");
+        Assert.Equal(fixture.Server.BalanceOf("BTC").Holding, btc.TotalBalance);
+        Assert.Equal(btc.TotalBalance - fixture.Server.BalanceOf("BTC").Frozen, btc.AvailableBalance);
+    }
+
+    [Fact]
+    public void LimitOrder_IsPlacedListedAtConnectAndCancelled()
+    {
+        WaitForStream();
+        var spot = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = spot, Account = Account, Side = Side.Sell, OrderTypeId = Limit, Price = 150, Quantity = 0.5, TimeInForce = TimeInForce.GTC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        Assert.Contains(placed.OrderId, fixture.Server.OpenOrderIds);
+        WooXFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) != null, "the new order's report");
+        var order = Core.Instance.GetOrderById(placed.OrderId);
+        Assert.Equal((Side.Sell, 150d, 0.5), (order.Side, order.Price, order.TotalQuantity));
+        WooXFixture.WaitFor(() => Account.Balances.Single(b => b.AssetId == "BTC").ReservedBalance == 0.5, "the reserve");
+
+        // a new connection of the same keys lists the order among its open orders
+        var second = fixture.CreateConnection("app-1", "key-1", "secret-1");
+        Assert.True(second.Connect().Success);
+        try
+        {
+            Assert.Contains(second.BusinessObjects.Orders, o => o.Id == placed.OrderId && o.Price == 150);
+        }
+        finally
+        {
+            second.Disconnect();
+        }
+
+        var cancelled = Core.Instance.CancelOrder(order);
+        Assert.True(cancelled.Status == TradingOperationResultStatus.Success, cancelled.Message);
+        Assert.DoesNotContain(placed.OrderId, fixture.Server.OpenOrderIds);
+        WooXFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) == null, "the cancel's report");
+    }
+
+    [Fact]
+    public void FilledOrder_IsClosedAndReportedAsTradeWithNewBalances()
+    {
+        WaitForStream();
+        var spot = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
+        var btcBefore = fixture.Server.BalanceOf("BTC").Holding;
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = spot, Account = Account, Side = Side.Buy, OrderTypeId = Limit, Price = 100, Quantity = 0.25, TimeInForce = TimeInForce.GTC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        WooXFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) != null, "the new order");
+
+        fixture.Server.Fill(placed.OrderId);
+        WooXFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) == null, "the fill");
+        WooXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the trade");
+        var trade = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
+        Assert.Equal((Side.Buy, 100d, 0.25), (trade.Side, trade.Price, trade.Quantity));
+        // the fee: 5 basis points of 25 USDT
+        Assert.Equal(0.0125, trade.Fee.Value, 9);
+        WooXFixture.WaitFor(() => Account.Balances.Single(b => b.AssetId == "BTC").TotalBalance == btcBefore + 0.25, "the new balance");
+    }
+
+    [Fact]
+    public void MarketOrderOnPerpetual_OpensPosition_ThenClosed()
+    {
+        WaitForStream();
+        fixture.Server.SetPrice(WooXFixture.Perp, 200);
+        var perp = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Perp);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = perp, Account = Account, Side = Side.Buy, OrderTypeId = Market, Quantity = 2, TimeInForce = TimeInForce.IOC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        WooXFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.Symbol == perp), "the position");
+        var position = Core.Instance.Positions.Single(p => p.Symbol == perp);
+        Assert.Equal((Side.Buy, 2d, 200d), (position.Side, position.Quantity, position.OpenPrice));
+
+        var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
+        Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+        WooXFixture.WaitFor(() => !Core.Instance.Positions.Any(p => p.Symbol == perp), "the position's close");
+    }
+
+    [Fact]
+    public void WrongSecret_FailsTheConnectWithTheExchangesAnswer()
+    {
+        // the account request is refused: the connect ends with the server's message (it threw on the missing account)
+        var result = fixture.CreateConnection("app-1", "key-1", "not-the-secret").Connect();
+        Assert.False(result.Success);
+        Assert.Contains("signature is invalid", result.Message);
+    }
+}
