@@ -110,8 +110,8 @@ namespace WooXVendor
         internal WooXAlgoOrderItem[] GetAlgoOrdersHistory(DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error)
             => this.LoadHistory<WooXAlgoOrderItem>(StringTable.AlgoOrdersPath(), from, to, progress, token, out error);
 
-        internal WooXAssetHistoryRow[] GetAssetHistory(string balanceToken, WooXAssetHistoryType type, WooXAssetHistoryTokenSide tokenSide, WooXAssetHistoryStatus status, DateTime from, DateTime to, CancellationToken token, out string error)
-            => this.LoadHistory<WooXAssetHistoryRow>(StringTable.AssetHistoryPath(), from, to, null, token, out error,
+        internal global::WooXVendor.API.Core.WooXAssetHistoryItem[] GetAssetHistory(string balanceToken, WooXAssetHistoryType type, WooXAssetHistoryTokenSide tokenSide, WooXAssetHistoryStatus status, DateTime from, DateTime to, CancellationToken token, out string error)
+            => this.LoadHistory<global::WooXVendor.API.Core.WooXAssetHistoryItem>(StringTable.AssetHistoryPath(), from, to, null, token, out error,
                 (StringTable.TokenParam(), balanceToken), (StringTable.TypeParam(), type.GetEnumMember()), (StringTable.TokenSideParam(), tokenSide.GetEnumMember()), (StringTable.StatusParam(), status.GetEnumMember()));
 
         internal WooXInternalTransfer[] GetInternalTransfers(DateTime from, DateTime to, CancellationToken token, out string error)
@@ -151,11 +151,18 @@ namespace WooXVendor
         internal void Subscribe(WooXPositionHandler handler) => this.position += handler;
         internal void Subscribe(WooXBalanceUpdateHandler handler) => this.balanceUpdate += handler;
         internal void Subscribe(WooXAccountInfoHandler handler) => this.accountInfo += handler;
-        internal void Unsubscribe(WooXExecutionReportHandler handler) => this.executionReport -= handler;
-        internal void Unsubscribe(WooXAlgoOrderHandler handler) => this.algoOrder -= handler;
-        internal void Unsubscribe(WooXPositionHandler handler) => this.position -= handler;
-        internal void Unsubscribe(WooXBalanceUpdateHandler handler) => this.balanceUpdate -= handler;
-        internal void Unsubscribe(WooXAccountInfoHandler handler) => this.accountInfo -= handler;
+        internal void Unsubscribe(WooXExecutionReportHandler handler) { this.executionReport -= handler; this.StopWhenUnused(); }
+        internal void Unsubscribe(WooXAlgoOrderHandler handler) { this.algoOrder -= handler; this.StopWhenUnused(); }
+        internal void Unsubscribe(WooXPositionHandler handler) { this.position -= handler; this.StopWhenUnused(); }
+        internal void Unsubscribe(WooXBalanceUpdateHandler handler) { this.balanceUpdate -= handler; this.StopWhenUnused(); }
+        internal void Unsubscribe(WooXAccountInfoHandler handler) { this.accountInfo -= handler; this.StopWhenUnused(); }
+
+        /// <summary>The private stream is closed once no handler is left (the vendor's Disconnect unsubscribes them all).</summary>
+        private void StopWhenUnused()
+        {
+            if (this.executionReport == null && this.algoOrder == null && this.position == null && this.balanceUpdate == null && this.accountInfo == null)
+                this.StopPrivateStream();
+        }
 
         /// <summary>Opens the private stream, authenticates, subscribes the account's topics and reads it until stopped.</summary>
         internal void StartPrivateStream(CancellationToken token)

@@ -121,8 +121,9 @@ namespace WooXVendor.API
     /// <summary>The selectors of the account's settings (enum descriptions, allowed leverages).</summary>
     internal static class WooXSettingsHelper
     {
-        private static readonly double[] SpotLeverages = { 1, 2, 3, 4, 5, 10 };
-        private static readonly double[] FuturesLeverages = { 1, 2, 3, 4, 5, 10, 15, 20, 50 };
+        // the leverages the part's API/Common/WooXUtility offers (that file, of another generation, is not built)
+        private static readonly double[] SpotLeverages = { 3, 4, 5 };
+        private static readonly double[] FuturesLeverages = { 1, 2, 3, 4, 5, 10, 15, 20 };
 
         internal static IList<string> GetAllowedFormattedSpotLeverage => SpotLeverages.Select(WooXHelper.FormatLeverage).ToList();
 

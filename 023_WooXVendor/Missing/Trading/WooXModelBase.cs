@@ -5,3 +5,12 @@ namespace WooXVendor.API.Core
     {
     }
 }
+
+namespace WooXVendor.API
+{
+    /// <summary>The API models' fractional timestamps (Unix seconds with their fraction) as UTC times.</summary>
+    internal static class WooXUtils
+    {
+        internal static System.DateTime? ToDateTime(double? timestamp) => TimeConverter.FromTimestamp(timestamp);
+    }
+}

@@ -143,28 +143,6 @@ namespace WooXVendor.API
         public double? MarkPrice { get; set; }
     }
 
-    /// <summary>A row of the asset history report.</summary>
-    internal class WooXAssetHistoryRow
-    {
-        public string Id { get; set; }
-        public string ExternalId { get; set; }
-        public string AppId { get; set; }
-        public string TxId { get; set; }
-        public string Token { get; set; }
-        public string Target { get; set; }
-        public string Source { get; set; }
-        public string Type { get; set; }
-        public string TokenSide { get; set; }
-        public string Status { get; set; }
-        public double? Amount { get; set; }
-        public string FeeToken { get; set; }
-        public double? FeeAmount { get; set; }
-        public long? CreatedTimestamp { get; set; }
-        public long? UpdatedTimestamp { get; set; }
-        public DateTime? CreatedTime => CreatedTimestamp.HasValue ? TimeConverter.FromTimestamp(CreatedTimestamp) : null;
-        public DateTime? UpdatedTime => UpdatedTimestamp.HasValue ? TimeConverter.FromTimestamp(UpdatedTimestamp) : null;
-    }
-
     /// <summary>A row of the internal transfers report.</summary>
     internal class WooXInternalTransfer
     {
