@@ -112,6 +112,24 @@ public sealed class WooXTradingTests
     }
 
     [Fact]
+    public void TradesHistory_HoldsTheAccountsFills()
+    {
+        WaitForStream();
+        fixture.Server.SetPrice(WooXFixture.Spot, 120);
+        var spot = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
+        var from = DateTime.UtcNow.AddMinutes(-1);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = spot, Account = Account, Side = Side.Sell, OrderTypeId = Market, Quantity = 0.1, TimeInForce = TimeInForce.IOC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+
+        var trades = Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1) }, fixture.Connection.Id);
+        var trade = Assert.Single(trades, t => t.OrderId == placed.OrderId);
+        Assert.Equal((Side.Sell, 120d, 0.1), (trade.Side, trade.Price, trade.Quantity));
+    }
+
+    [Fact]
     public void WrongSecret_FailsTheConnectWithTheExchangesAnswer()
     {
         // the account request is refused: the connect ends with the server's message (it threw on the missing account)
