@@ -35,6 +35,18 @@ public sealed class WooXTradingTests
     }
 
     [Fact]
+    public void AccountLeverageSetting_ChangesTheExchangesLeverage()
+    {
+        WaitForStream();
+        // the account's futures leverage is an editable info item (its id a hidden string: the marker)
+        Assert.True(Account.AdditionalInfo.TryGetItem("{FuturesLeverageInfoId}", out var item));
+        Assert.StartsWith("10", (string)item.Value);
+        item.EditingInfo.SettingItem.Value = ((SettingItemSelector)item.EditingInfo.SettingItem).Items.Single(i => i.StartsWith("20"));
+        item.EditingInfo.ValueChanged(item.EditingInfo.SettingItem);
+        WooXFixture.WaitFor(() => Account.AdditionalInfo.TryGetItem("{FuturesLeverageInfoId}", out var changed) && ((string)changed.Value).StartsWith("20"), "the account's new leverage");
+    }
+
+    [Fact]
     public void LimitOrder_IsPlacedListedAtConnectAndCancelled()
     {
         WaitForStream();
