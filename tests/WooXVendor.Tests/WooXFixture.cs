@@ -65,6 +65,7 @@ public sealed class WooXFixture : IDisposable
     {
         Server.AddSymbol(Spot, 0.1, 0.0001, 0.0001, 100);
         Server.AddSymbol(Perp, 0.5, 0.001, 0.001, 50);
+        Server.AddSymbol("PERP_ETH_USDT", 0.01, 0.01, 0.01, 500);
         Server.AddToken("BTC", 8);
         Server.AddToken("USDT", 6);
         // the account of the keys the connection uses

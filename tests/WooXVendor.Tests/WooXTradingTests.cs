@@ -124,6 +124,40 @@ public sealed class WooXTradingTests
     }
 
     [Fact]
+    public void PositionTakeProfitAndStopLoss_AreSentTogether()
+    {
+        WaitForStream();
+        fixture.Server.SetPrice("PERP_ETH_USDT", 200);
+        var perp = fixture.Connection.BusinessObjects.GetSymbol("PERP_ETH_USDT");
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = perp, Account = Account, Side = Side.Buy, OrderTypeId = Market, Quantity = 1, TimeInForce = TimeInForce.IOC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        WooXFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.Symbol == perp), "the position");
+        var position = Core.Instance.Positions.Single(p => p.Symbol == perp);
+        Order[] Legs() => Core.Instance.Orders.Where(o => o.PositionId == position.Id).ToArray();
+
+        var takeProfit = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = perp, Account = Account, Side = Side.Sell, OrderTypeId = Limit, Price = 250, Quantity = 1, PositionId = position.Id
+        });
+        Assert.True(takeProfit.Status == TradingOperationResultStatus.Success, takeProfit.Message);
+        WooXFixture.WaitFor(() => Legs().Length == 1, "the take-profit");
+        var first = Legs()[0];
+        Assert.Equal((250d, 1d), (first.Price, first.TotalQuantity));
+
+        // the stop-loss replaces the pair: the take-profit is sent again with it
+        var stopLoss = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = perp, Account = Account, Side = Side.Sell, OrderTypeId = "{StopOrderType}", TriggerPrice = 150, Quantity = 1, PositionId = position.Id
+        });
+        Assert.True(stopLoss.Status == TradingOperationResultStatus.Success, stopLoss.Message);
+        WooXFixture.WaitFor(() => Legs().Length == 2 && Legs().Any(o => o.TriggerPrice == 150) && Legs().Any(o => o.Price == 250), "the pair");
+        Assert.DoesNotContain(first.Id, fixture.Server.OpenOrderIds);
+    }
+
+    [Fact]
     public void TradesHistory_HoldsTheAccountsFills()
     {
         WaitForStream();
