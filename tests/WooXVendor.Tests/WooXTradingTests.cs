@@ -176,6 +176,20 @@ public sealed class WooXTradingTests
     }
 
     [Fact]
+    public void PnL_TakesTheFeesAndGivesTheReturnOnMargin()
+    {
+        var perp = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Perp);
+        var pnl = Core.Instance.CalculatePnL(new PnLRequestParameters
+        {
+            Account = Account, Symbol = perp, Quantity = 2, Side = Side.Buy, OpenPrice = 100, ClosePrice = 110
+        });
+        // fees of 5 basis points on opening (0.1) and closing (0.11)
+        Assert.Equal((20d, 19.79, -0.21), (pnl.GrossPnL.Value, Math.Round(pnl.NetPnL.Value, 9), Math.Round(pnl.Fee.Value, 9)));
+        // the default formula (ROE): the gain on the margin at the account's leverage of 10 (20 of 20) was 10000 times that
+        Assert.Equal(1, pnl.GrossPnL.ValuePercent, 9);
+    }
+
+    [Fact]
     public void WrongSecret_FailsTheConnectWithTheExchangesAnswer()
     {
         // the account request is refused: the connect ends with the server's message (it threw on the missing account)

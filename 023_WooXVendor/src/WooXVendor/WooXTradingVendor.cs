@@ -457,9 +457,9 @@ namespace WooXVendor
                 var leverage = GetLeverage(parameters.Symbol, parameters.Account);
                 if (leverage.HasValue)
                 {
-                    // Margin here is quantity / leverage / open price. For example, quantity 2,
-                    // leverage 10 and open 100 give 0.002.
-                    double margin = Math.Abs(parameters.Quantity / leverage.Value / parameters.OpenPrice);
+                    // Margin here is quantity * open price / leverage. For example, quantity 2,
+                    // leverage 10 and open 100 give 20.
+                    double margin = Math.Abs(parameters.Quantity * parameters.OpenPrice / leverage.Value);
                     grossPercent = grossPnL / margin;
                     netPercent = netPnL / margin;
                 }
