@@ -17,8 +17,6 @@ namespace WooXVendor.API
     internal interface IWooXBalanceProvider
     {
         double? GetAvailableBalance(Asset asset, OrderRequestParameters parameters);
-
-        double? GetLeverage(Symbol symbol, Account account);
     }
 
     /// <summary>The vendor's caches the balance calculators read (tokens, positions, open orders).</summary>
@@ -53,23 +51,14 @@ namespace WooXVendor.API
     }
 
     /// <summary>
-    /// The balance calculator of a futures/swap symbol's order (the vendor's CreateBalanceCalculator, which nothing in
-    /// the part calls): the order's margin is its notional over the account's leverage, against the available balance.
+    /// The balance calculator of a futures symbol's order (created by the vendor's private CreateBalanceCalculator,
+    /// which nothing in the part calls): it holds the vendor's balances; the core's calculator defaults do the rest.
     /// </summary>
     internal class WooXFuturesBalanceCalculator : IBalanceCalculator
     {
         protected readonly IWooXBalanceProvider Provider;
 
         public WooXFuturesBalanceCalculator(IWooXBalanceProvider provider) => this.Provider = provider;
-
-        /// <summary>The margin the order takes and the balance left for it (null where the asset has no balance).</summary>
-        public (double Margin, double? Available) Calculate(OrderRequestParameters parameters)
-        {
-            var leverage = this.Provider.GetLeverage(parameters.Symbol, parameters.Account) ?? 1;
-            var price = double.IsNaN(parameters.Price) || parameters.Price == 0 ? parameters.Symbol.Last : parameters.Price;
-            var margin = Math.Abs(parameters.Quantity * price / leverage);
-            return (margin, this.Provider.GetAvailableBalance(parameters.Symbol.QuotingCurrency, parameters));
-        }
 
         public void Dispose()
         {
