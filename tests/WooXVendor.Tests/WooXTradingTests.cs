@@ -28,10 +28,9 @@ public sealed class WooXTradingTests
     {
         var account = Account;
         Assert.Equal(fixture.Server.AccountId, account.Id);
-        WooXFixture.WaitFor(() => account.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance > 0), "the balances");
-        var btc = account.Balances.Single(b => b.AssetId == "BTC");
-        Assert.Equal(fixture.Server.BalanceOf("BTC").Holding, btc.TotalBalance);
-        Assert.Equal(btc.TotalBalance - fixture.Server.BalanceOf("BTC").Frozen, btc.AvailableBalance);
+        // (other tests' fills may still be on their way: the balances are awaited to agree with the exchange's)
+        WooXFixture.WaitFor(() => account.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance > 0) && account.Balances.Single(b => b.AssetId == "BTC") is var btc
+            && btc.TotalBalance == fixture.Server.BalanceOf("BTC").Holding && btc.AvailableBalance == btc.TotalBalance - fixture.Server.BalanceOf("BTC").Frozen, "the balances");
     }
 
     [Fact]
