@@ -7,6 +7,10 @@ namespace CryptoComVendor.Protocol.V2
     internal class ClientSettings
     {
         public string RestUrl { get; set; }
+        /// <summary>The market-data WebSocket (public channels) the part's Clients/ open.</summary>
+        public string MarketWebsocketUrl { get; set; }
+        /// <summary>The user WebSocket; when unset, the clients open none.</summary>
+        public string UserWebsocketUrl { get; set; }
     }
 
     internal static class ApiSettings

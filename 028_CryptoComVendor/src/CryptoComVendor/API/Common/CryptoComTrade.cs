@@ -1,6 +1,6 @@
 namespace CryptoComVendor.API.Common
 {
-	using CryptoComVendor.API.Enums;
+	using global::CryptoComVendor.API.Enums;
 	using Newtonsoft.Json;
 	using System;
 

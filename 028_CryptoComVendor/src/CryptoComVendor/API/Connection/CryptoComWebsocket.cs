@@ -125,7 +125,7 @@ namespace CryptoComVendor.API.Connection
 
         private void OnWebSocketError(object sender, ErrorEventArgs e)
         {
-            Core.Instance.Loggers.Log($"{Constants.WebSocketErrorMessage}{this.link}{Constants.DashSeparator}{e.Exception.Message}", LoggingLevel.Error);
+            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log($"{Constants.WebSocketErrorMessage}{this.link}{Constants.DashSeparator}{e.Exception.Message}", LoggingLevel.Error);
         }
 
         /// <summary>
@@ -152,7 +152,7 @@ namespace CryptoComVendor.API.Connection
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, null, LoggingLevel.Critical, Constants.OnMessageMethodName);
+                TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, null, LoggingLevel.Critical, Constants.OnMessageMethodName);
             }
         }
 

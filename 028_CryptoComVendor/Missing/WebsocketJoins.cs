@@ -1,0 +1,86 @@
+global using ErrorEventArgs = SuperSocket.ClientEngine.ErrorEventArgs;
+using CryptoComVendor.Api.Constants;
+using Newtonsoft.Json;
+
+namespace CryptoComVendor.API.Connection
+{
+    /// <summary>
+    /// The names CryptoComWebsocket reads from an absent Constants class, joined to the part's CryptoComWSMethods
+    /// (request method names) and the JSON key of the exchange's messages; the texts are its log/error messages.
+    /// </summary>
+    internal static class Constants
+    {
+        internal const string MethodKey = "method";
+        internal const string HeartbeatMethodKey = CryptoComWSMethods.HeartbeatMethodKey;
+        internal const string HeartbeatResponseMethodKey = CryptoComWSMethods.HeartbeatResponseMethodKey;
+        internal const string WsSubscribeMethodName = CryptoComWSMethods.WsSubscribeMethodName;
+        internal const string WsUnsubscribeMethodName = CryptoComWSMethods.WsUnsubscribeMethodName;
+        internal const string CannotConnectMessage = "Cannot connect to the WebSocket";
+        internal const string WebSocketErrorMessage = "WebSocket error: ";
+        internal const string DashSeparator = " - ";
+        internal const string OnMessageMethodName = "OnWebSocketMessage";
+    }
+
+    /// <summary>The empty string CryptoComWebsocket passes as the socket's subprotocol, origin and user agent.</summary>
+    internal static class Helpers
+    {
+        internal static class String
+        {
+            internal const string Empty = "";
+        }
+    }
+
+    /// <summary>A request on the socket: id, method, its parameters and a nonce.</summary>
+    internal class WsRequest<T>
+    {
+        private static long lastId;
+
+        [JsonProperty("id")]
+        public long Id { get; set; } = System.Threading.Interlocked.Increment(ref lastId);
+
+        [JsonProperty("method")]
+        public string Method { get; set; }
+
+        [JsonProperty("params")]
+        public T Params { get; set; }
+
+        [JsonProperty("nonce")]
+        public long Nonce { get; set; } = System.DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+    }
+
+    /// <summary>The channels of a subscribe/unsubscribe request.</summary>
+    internal class WsParams
+    {
+        [JsonProperty("channels")]
+        public string[] Channels { get; set; }
+    }
+
+    /// <summary>The answer to the server's heartbeat, echoing its id.</summary>
+    internal class WsHeartBeatResponse
+    {
+        [JsonProperty("id")]
+        public long Id { get; set; }
+
+        [JsonProperty("method")]
+        public string Method { get; set; }
+    }
+
+}
+
+namespace CryptoComVendor.API.Entities
+{
+    // CryptoComWebsocket imports this namespace; its entities (left out, older generation) are not built.
+}
+
+namespace Clients
+{
+    internal static class ClientExtensions
+    {
+        /// <summary>Open, as the Clients/ call it: CryptoComWebsocket's Connect.</summary>
+        internal static void Open(this CryptoComVendor.API.Connection.CryptoComWebsocket socket) => socket.Connect();
+
+        /// <summary>The period's exchange name (its EnumMember value), through the core's enum helper.</summary>
+        internal static string GetEnumMember(this CryptoComVendor.API.Enums.CryptoComPeriod period) =>
+            TradingPlatform.BusinessLayer.Utils.EnumExtensions.GetEnumMember(period);
+    }
+}
