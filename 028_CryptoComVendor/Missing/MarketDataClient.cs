@@ -1,3 +1,5 @@
+using Clients;
+using CryptoComVendor.API.Enums;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
@@ -6,18 +8,22 @@ namespace CryptoComVendor.Protocol.V2
 {
     /// <summary>
     /// One market's data client inside the composite (written from Connect's calls): connect loads the
-    /// instruments, which become the symbols; history comes as candles.
+    /// instruments, which become the symbols; history comes as candles. Quotes, trades and the book stream
+    /// through the market's WebSocket client from the part's Clients/ (made at Connect from the settings).
     /// </summary>
     internal class MarketDataClient : ExchangeClient
     {
         protected readonly PublicApi api;
         protected readonly Dictionary<string, ExchangeSymbol> symbols = new Dictionary<string, ExchangeSymbol>();
         private readonly SymbolType symbolType;
+        private readonly Func<ClientSettings, ApiClient> createStream;
+        protected ApiClient stream;
 
-        public MarketDataClient(PublicApi api, SymbolType symbolType)
+        public MarketDataClient(PublicApi api, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream)
         {
             this.api = api;
             this.symbolType = symbolType;
+            this.createStream = createStream;
         }
 
         public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
@@ -26,6 +32,13 @@ namespace CryptoComVendor.Protocol.V2
             {
                 foreach (JToken item in api.GetInstruments(connectRequestParameters.CancellationToken))
                     symbols[(string)item["id"]] = new ExchangeSymbol { Id = (string)item["id"], Base = (string)item["base"], Quote = (string)item["quote"] };
+                if (stream == null)
+                {
+                    stream = createStream(api.Settings);
+                    Hook(stream);
+                }
+                if (!stream.Connect(connectRequestParameters.CancellationToken, out string error))
+                    return ConnectionResult.CreateFail(error);
             }
             catch (Exception ex)
             {
@@ -38,7 +51,65 @@ namespace CryptoComVendor.Protocol.V2
         public override void Disconnect()
         {
             IsConnected = false;
+            stream?.Disconnect();
             base.Disconnect();
+        }
+
+        private void Hook(ApiClient client)
+        {
+            client.QuoteUpdated += OnQuote;
+            client.TradeUpdated += OnTrade;
+            client.BookUpdated += OnBook;
+            // The spot client's own channel events (raised on its channel names) give the same pushes.
+            if (client is SpotApiClient spot)
+            {
+                spot.TradeReceived += OnTrade;
+                spot.QuoteReceived += OnQuote;
+            }
+        }
+
+        /// <summary>A symbol's quotes come from the top of its book, trades as lasts, the book as a DOM snapshot.</summary>
+        public override void SubscribeSymbol(SubscribeQuotesParameters p)
+        {
+            if (GetSymbol(p.SymbolId) != null && Channel(p.SubscribeType) is ChannelType channel)
+                stream.Subscribe(StreamSymbol(p.SymbolId), channel, false);
+        }
+
+        public override void UnSubscribeSymbol(SubscribeQuotesParameters p)
+        {
+            if (GetSymbol(p.SymbolId) != null && Channel(p.SubscribeType) is ChannelType channel)
+                stream.Unsubscribe(StreamSymbol(p.SymbolId), channel, false);
+        }
+
+        protected virtual VendorSymbol StreamSymbol(string id) => new VendorSymbol(id);
+
+        private static ChannelType? Channel(SubscribeQuoteType type) => type switch
+        {
+            SubscribeQuoteType.Quote => ChannelType.Quote,
+            SubscribeQuoteType.Last => ChannelType.Trade,
+            SubscribeQuoteType.Level2 => ChannelType.Book,
+            _ => null,
+        };
+
+        protected void OnQuote(VendorSymbol symbol, QuoteUpdate q)
+        {
+            if (q.Bids?.Length > 0 && q.Asks?.Length > 0)
+                PushMessage(new Quote(symbol.Id, q.Bids[0].Price, q.Bids[0].Quantity, q.Asks[0].Price, q.Asks[0].Quantity, q.Time));
+        }
+
+        protected void OnTrade(VendorSymbol symbol, TradeUpdate t) =>
+            PushMessage(new Last(symbol.Id, t.Price, t.Quantity, t.Time)
+            {
+                TradeId = t.Id,
+                AggressorFlag = t.Side == CryptoComSide.Buy ? AggressorFlag.Buy : AggressorFlag.Sell,
+            });
+
+        protected void OnBook(VendorSymbol symbol, QuoteUpdate b)
+        {
+            var dom = new DOMQuote(symbol.Id, b.Time);
+            dom.Bids.AddRange((b.Bids ?? []).Select(l => new Level2Quote(QuotePriceType.Bid, symbol.Id, l.Price.ToString(), l.Price, l.Quantity, b.Time)));
+            dom.Asks.AddRange((b.Asks ?? []).Select(l => new Level2Quote(QuotePriceType.Ask, symbol.Id, l.Price.ToString(), l.Price, l.Quantity, b.Time)));
+            PushMessage(dom);
         }
 
         public override PingResult Ping() => new PingResult { State = IsConnected ? PingEnum.Connected : PingEnum.Disconnected };
@@ -82,11 +153,13 @@ namespace CryptoComVendor.Protocol.V2
 
     internal class SpotMarketDataClient : MarketDataClient
     {
-        public SpotMarketDataClient(SpotPublicApi api, bool isLive) : base(api, SymbolType.Crypto) { }
+        public SpotMarketDataClient(SpotPublicApi api, bool isLive) : base(api, SymbolType.Crypto, s => new SpotApiClient(s)) { }
+
+        protected override VendorSymbol StreamSymbol(string id) => new SpotSymbol(id);
     }
 
     internal class DerivativeMarketDataClient : MarketDataClient
     {
-        public DerivativeMarketDataClient(DerivativePublicApi api) : base(api, SymbolType.Futures) { }
+        public DerivativeMarketDataClient(DerivativePublicApi api) : base(api, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
     }
 }

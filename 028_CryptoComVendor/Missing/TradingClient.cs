@@ -1,3 +1,4 @@
+using Clients;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
@@ -12,7 +13,7 @@ namespace CryptoComVendor.Protocol.V2
     {
         private readonly PrivateApi privateApi;
 
-        public TradingClient(PrivateApi api, SymbolType symbolType) : base(api, symbolType) => privateApi = api;
+        public TradingClient(PrivateApi api, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(api, symbolType, createStream) => privateApi = api;
 
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters p)
         {
@@ -45,11 +46,13 @@ namespace CryptoComVendor.Protocol.V2
 
     internal class SpotTradingClient : TradingClient
     {
-        public SpotTradingClient(SpotPrivateApi api, bool isLive) : base(api, SymbolType.Crypto) { }
+        public SpotTradingClient(SpotPrivateApi api, bool isLive) : base(api, SymbolType.Crypto, s => new SpotApiClient(s)) { }
+
+        protected override VendorSymbol StreamSymbol(string id) => new SpotSymbol(id);
     }
 
     internal class DerivativeTradingClient : TradingClient
     {
-        public DerivativeTradingClient(DerivativePrivateApi api) : base(api, SymbolType.Futures) { }
+        public DerivativeTradingClient(DerivativePrivateApi api) : base(api, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
     }
 }
