@@ -1,8 +1,13 @@
 // Stands in for the Crypto.com exchange REST service (not reachable here): a small HttpListener on 127.0.0.1
 // serving the calls 028's clients make: GET instruments, GET candles, POST private/create-order and
 // private/cancel-order (HMAC-SHA256 signature over method + nonce + params checked with the account's secret).
+// Orders match against the resting limit orders of their instrument (price, then time priority); the rest of a
+// limit order rests in the book. The market-data WebSocket (ws://…/ws) takes subscribe/unsubscribe requests for the
+// channels ticker.X, trade.X, book.X and book.X.N (N levels), sends a book/ticker snapshot on subscribe and pushes
+// each change of the book, each trade and the ticker after it; it sends public/heartbeat and counts the answers.
 using System.Net;
 using System.Net.Sockets;
+using System.Net.WebSockets;
 using System.Security.Cryptography;
 using System.Text;
 using Newtonsoft.Json.Linq;
@@ -14,9 +19,13 @@ public sealed class CryptoComServer : IDisposable
     private readonly HttpListener listener = new HttpListener();
     private readonly Dictionary<string, string> accounts = new() { ["key1"] = "secret1" };
     private readonly Dictionary<string, JObject> orders = new();
-    private int nextOrder = 1000;
+    private int nextOrder = 1000, nextTrade = 1;
+    private readonly Dictionary<string, double> lastPrice = new();
+    private readonly List<Session> sessions = new();
 
     public string Url { get; }
+    public string WsUrl => "ws" + Url.Substring(4) + "ws";
+    public int HeartbeatsAnswered;
     public IReadOnlyDictionary<string, JObject> Orders => orders;
 
     public CryptoComServer()
@@ -37,6 +46,11 @@ public sealed class CryptoComServer : IDisposable
         {
             HttpListenerContext ctx;
             try { ctx = await listener.GetContextAsync(); } catch { return; }
+            if (ctx.Request.IsWebSocketRequest)
+            {
+                _ = Task.Run(() => RunSession(ctx));
+                continue;
+            }
             JObject reply;
             lock (orders) reply = Handle(ctx.Request);
             byte[] bytes = Encoding.UTF8.GetBytes(reply.ToString());
@@ -82,15 +96,181 @@ public sealed class CryptoComServer : IDisposable
             if ((double)parameters["quantity"]! <= 0)
                 return Error(308, "invalid quantity");
             string id = (nextOrder++).ToString();
-            orders[id] = parameters;
+            Match(id, parameters);
             return new JObject { ["code"] = 0, ["result"] = new JObject { ["order_id"] = id } };
         }
         if (method == "private/cancel-order")
-            return orders.Remove((string)parameters["order_id"] ?? "") ? new JObject { ["code"] = 0 } : Error(316, "order not found");
+        {
+            if (!orders.Remove((string)parameters["order_id"] ?? "", out var cancelled))
+                return Error(316, "order not found");
+            PublishBook((string)cancelled["instrument_name"]!);
+            return new JObject { ["code"] = 0 };
+        }
         return Error(404, "unknown method");
     }
 
     private static JObject Error(int code, string message) => new JObject { ["code"] = code, ["message"] = message };
+
+    /// <summary>Fills the order against the opposite resting orders that its price crosses; a limit rest rests.</summary>
+    private void Match(string id, JObject order)
+    {
+        string instrument = (string)order["instrument_name"]!;
+        bool buy = (string)order["side"] == "BUY";
+        bool market = string.Equals((string)order["type"], "market", StringComparison.OrdinalIgnoreCase);
+        double price = (double?)order["price"] ?? 0, remaining = (double)order["quantity"]!;
+        var trades = new JArray();
+        var book = orders.Where(o => (string)o.Value["instrument_name"] == instrument && ((string)o.Value["side"] == "BUY") != buy)
+            .Where(o => market || (buy ? (double)o.Value["price"]! <= price : (double)o.Value["price"]! >= price))
+            .OrderBy(o => buy ? (double)o.Value["price"]! : -(double)o.Value["price"]!).ThenBy(o => int.Parse(o.Key)).ToList();
+        foreach (var resting in book)
+        {
+            if (remaining <= 0)
+                break;
+            double left = (double)resting.Value["remaining"]!, fill = Math.Min(left, remaining), at = (double)resting.Value["price"]!;
+            remaining -= fill;
+            if (left - fill <= 0)
+                orders.Remove(resting.Key);
+            else
+                resting.Value["remaining"] = left - fill;
+            lastPrice[instrument] = at;
+            trades.Add(new JObject { ["d"] = (nextTrade++).ToString(), ["s"] = buy ? "BUY" : "SELL", ["p"] = at, ["q"] = fill,
+                ["t"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["i"] = instrument });
+        }
+        if (remaining > 0 && !market)
+        {
+            order["remaining"] = remaining;
+            orders[id] = order;
+        }
+        if (trades.Count > 0)
+        {
+            Publish("trade." + instrument, "trade", instrument, trades);
+            Publish("ticker." + instrument, "ticker", instrument, new JArray(Ticker(instrument)));
+        }
+        PublishBook(instrument);
+    }
+
+    private JObject Book(string instrument, int depth)
+    {
+        JArray Levels(string side, bool descending)
+        {
+            var levels = orders.Values.Where(o => (string)o["instrument_name"] == instrument && (string)o["side"] == side)
+                .GroupBy(o => (double)o["price"]!).OrderBy(g => descending ? -g.Key : g.Key).Take(depth);
+            return new JArray(levels.Select(g => new JArray(g.Key, g.Sum(o => (double)o["remaining"]!), g.Count())));
+        }
+        return new JObject { ["bids"] = Levels("BUY", true), ["asks"] = Levels("SELL", false), ["t"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() };
+    }
+
+    private JObject Ticker(string instrument)
+    {
+        var top = Book(instrument, 1);
+        return new JObject { ["i"] = instrument, ["b"] = top["bids"]!.FirstOrDefault()?[0], ["k"] = top["asks"]!.FirstOrDefault()?[0],
+            ["a"] = lastPrice.TryGetValue(instrument, out var last) ? last : null, ["t"] = top["t"] };
+    }
+
+    private void PublishBook(string instrument)
+    {
+        foreach (string channel in SubscribedChannels().Where(c => c.StartsWith("book." + instrument)).ToList())
+            Publish(channel, "book", instrument, new JArray(Book(instrument, Depth(channel))));
+    }
+
+    private static int Depth(string channel) => channel.Split('.') is { Length: 3 } parts ? int.Parse(parts[2]) : 10;
+
+    private IEnumerable<string> SubscribedChannels()
+    {
+        lock (sessions)
+            return sessions.SelectMany(s => s.Channels).Distinct().ToList();
+    }
+
+    private void Publish(string channel, string kind, string instrument, JArray data)
+    {
+        var message = new JObject { ["id"] = -1, ["method"] = "subscribe", ["code"] = 0, ["result"] = new JObject
+            { ["instrument_name"] = instrument, ["subscription"] = channel, ["channel"] = kind, ["data"] = data } };
+        List<Session> targets;
+        lock (sessions)
+            targets = sessions.Where(s => s.Channels.Contains(channel)).ToList();
+        foreach (var session in targets)
+            session.Send(message);
+    }
+
+    private async Task RunSession(HttpListenerContext ctx)
+    {
+        Session session;
+        try { session = new Session((await ctx.AcceptWebSocketAsync(null)).WebSocket); } catch { return; }
+        lock (sessions)
+            sessions.Add(session);
+        session.Send(new JObject { ["id"] = 1, ["method"] = "public/heartbeat", ["code"] = 0 });
+        var buffer = new byte[65536];
+        try
+        {
+            while (session.Socket.State == WebSocketState.Open)
+            {
+                var text = new StringBuilder();
+                WebSocketReceiveResult r;
+                do
+                {
+                    r = await session.Socket.ReceiveAsync(buffer, CancellationToken.None);
+                    text.Append(Encoding.UTF8.GetString(buffer, 0, r.Count));
+                } while (!r.EndOfMessage && r.MessageType != WebSocketMessageType.Close);
+                if (r.MessageType == WebSocketMessageType.Close)
+                    break;
+                lock (orders)
+                    OnSocketMessage(session, JObject.Parse(text.ToString()));
+            }
+        }
+        catch { }
+        lock (sessions)
+            sessions.Remove(session);
+    }
+
+    private void OnSocketMessage(Session session, JObject request)
+    {
+        string method = (string)request["method"]!;
+        if (method == "public/respond-heartbeat")
+        {
+            Interlocked.Increment(ref HeartbeatsAnswered);
+            return;
+        }
+        if (method != "subscribe" && method != "unsubscribe")
+        {
+            session.Send(new JObject { ["id"] = request["id"], ["method"] = method, ["code"] = 404, ["message"] = "unknown method" });
+            return;
+        }
+        var channels = request["params"]?["channels"]?.Select(c => (string)c!).ToList() ?? new List<string>();
+        lock (sessions)
+            foreach (string c in channels)
+                if (method == "subscribe") session.Channels.Add(c); else session.Channels.Remove(c);
+        session.Send(new JObject { ["id"] = request["id"], ["method"] = method, ["code"] = 0 });
+        if (method != "subscribe")
+            return;
+        // A snapshot of the book or ticker on subscribe; trades come as they happen.
+        foreach (string c in channels)
+        {
+            var parts = c.Split('.');
+            if (parts.Length < 2 || !orders.Values.Any(o => (string)o["instrument_name"] == parts[1]) && !lastPrice.ContainsKey(parts[1]))
+                continue;
+            if (parts[0] == "book")
+                Publish(c, "book", parts[1], new JArray(Book(parts[1], Depth(c))));
+            else if (parts[0] == "ticker")
+                Publish(c, "ticker", parts[1], new JArray(Ticker(parts[1])));
+        }
+    }
+
+    private sealed class Session
+    {
+        public Session(WebSocket socket) => Socket = socket;
+
+        public WebSocket Socket { get; }
+        public HashSet<string> Channels { get; } = new();
+
+        public void Send(JObject message)
+        {
+            lock (this)
+            {
+                try { Socket.SendAsync(Encoding.UTF8.GetBytes(message.ToString(Newtonsoft.Json.Formatting.None)), WebSocketMessageType.Text, true, CancellationToken.None).Wait(); }
+                catch { }
+            }
+        }
+    }
 
     public void Dispose() => listener.Close();
 }

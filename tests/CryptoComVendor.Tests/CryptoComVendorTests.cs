@@ -8,7 +8,7 @@ public class CryptoComVendorTests : IDisposable
 {
     private readonly CryptoComServer.CryptoComServer server = new();
 
-    private ClientSettings Settings => new ClientSettings { RestUrl = server.Url };
+    private ClientSettings Settings => new ClientSettings { RestUrl = server.Url, MarketWebsocketUrl = server.WsUrl };
 
     public void Dispose() => server.Dispose();
 
