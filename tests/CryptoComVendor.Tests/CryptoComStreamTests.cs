@@ -48,6 +48,24 @@ public class CryptoComStreamTests : IDisposable
         live.Disconnect();
     }
 
+    [Fact]
+    public void UnsubscribedTradesStopWhileTheBookStreams()
+    {
+        var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi("key1", "secret1", Settings)));
+        vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
+        vendor.Connect(new ConnectRequestParameters());
+        Order(vendor, Side.Sell, 101, 1);
+        var last = new SubscribeQuotesParameters { SymbolId = "BTC_USDT", SubscribeType = SubscribeQuoteType.Last };
+        vendor.SubscribeSymbol(last);
+        vendor.SubscribeSymbol(new SubscribeQuotesParameters { SymbolId = "BTC_USDT", SubscribeType = SubscribeQuoteType.Level2 });
+        Wait<DOMQuote>(_ => true);
+        vendor.UnSubscribeSymbol(last);
+        Thread.Sleep(700);
+        Order(vendor, Side.Buy, 101, 0.5);
+        Wait<DOMQuote>(d => d.Asks.Count == 1 && d.Asks[0].Size == 0.5);
+        Assert.Empty(messages.OfType<Last>());
+    }
+
     private static void Order(Vendor vendor, Side side, double price, double quantity) =>
         Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(new PlaceOrderRequestParameters
             { SymbolId = "BTC_USDT", Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity }).Status);
