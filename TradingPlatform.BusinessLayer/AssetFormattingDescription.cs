@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>An amount of an asset: the number with two decimals, followed by the asset's id when asked for.</summary>
-public class AssetFormattingDescription : FormattingDescription
+public partial class AssetFormattingDescription : FormattingDescription
 {
     public AssetFormattingDescription(string assetId, double value, bool showAssetId)
     {

@@ -52,4 +52,6 @@ public enum ComparingType
     Default = 107,
     BigInteger = Long,
     DateAndTime = DateTime,
+    // 022's futures symbol info: a large amount (sorted as a number)
+    BigNumber = Double,
 }

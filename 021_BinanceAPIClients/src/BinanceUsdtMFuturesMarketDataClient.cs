@@ -23,7 +23,7 @@ public class BinanceUsdtMFuturesMarketDataClient(
     BinanceApiLimiter apiLimiter,
     IDebugLogger logger)
     : BinanceClient(config, apiLimiter, logger),
-        IBinanceFuturesMarketDataClient
+        IBinanceMarketDataClient, IBinanceFuturesMarketDataClient, IBinanceTestConnectivityClient
 {
     /// <summary>
     /// Null until MarketDataApi is first read; never read this field directly, go through the

@@ -7,3 +7,5 @@ global using 낙넆 = 낙.BinanceLastTradeInfoCollection;
 global using Level1UpdateFrequency = 낙.낙넇;
 global using 낙냑 = 낙.SymbolPriorityComparer;
 global using 낗냡 = BinanceVendor.StreamProviders.UserDataStreams.UserDataStreamBase;
+// 022 futures: the close-order worker under its hidden name.
+global using 낙냢 = BinanceVendor.Business.Factories.Workers.BinanceCloseOrderWorker;

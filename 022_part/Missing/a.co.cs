@@ -2,7 +2,7 @@
 // each accessor returns a marker made from its own name.
 namespace a;
 
-internal static class co
+internal static partial class co
 {
     public static string 낒냌() => "{낒냌}";
 

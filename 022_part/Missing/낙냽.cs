@@ -11,4 +11,24 @@ internal static class 낙냽
     /// <summary>The trailing delta in percent; 0 when the order carries none.</summary>
     public static double 냬(IList<SettingItem> additionalParameters)
         => additionalParameters?.GetValueOrDefault(0d, TrailingDeltaSettingName) ?? 0d;
+
+    // 022 futures: the futures order options. Those the part's OrderSettingsExtensions reads are joined to it; the
+    // others' setting names are hidden strings absent from the sources (markers made from the reader's name).
+
+    /// <summary>Open or reduce-only (the reduce-only radio).</summary>
+    public static 낙낖 낭(IList<SettingItem> additionalParameters) => additionalParameters?.GetReduceOnly() ?? 0;
+
+    /// <summary>The price a stop triggers on (last or mark price).</summary>
+    public static string 넌(IList<SettingItem> additionalParameters) => additionalParameters?.GetTriggerPrice();
+
+    /// <summary>The trailing stop's callback rate.</summary>
+    public static double 낰(IList<SettingItem> additionalParameters) => additionalParameters?.GetCallbackRate() ?? 0d;
+
+    /// <summary>The trailing stop's activation price; 0 when the order carries none.</summary>
+    public static double 냎(IList<SettingItem> additionalParameters)
+        => additionalParameters?.GetValueOrDefault(0d, "{낙냽.냎}") ?? 0d;
+
+    /// <summary>Whether the order lives until its expiration time (good till date).</summary>
+    public static bool 낒(IList<SettingItem> additionalParameters)
+        => additionalParameters?.GetValueOrDefault(false, "{낙냽.낒}") ?? false;
 }

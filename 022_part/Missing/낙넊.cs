@@ -31,4 +31,11 @@ internal static class 낙넊
     /// sources, so it holds none and every message stays as the exchange wrote it.
     /// </summary>
     public static IReadOnlyDictionary<string, string> ErrorsMap { get; } = new Dictionary<string, string>();
+
+    /// <summary>022 futures: the exchange's timing of perpetual contracts.</summary>
+    public static class 낷
+    {
+        /// <summary>Funding is settled every 8 hours.</summary>
+        public static TimeSpan FundingPeriod { get; } = TimeSpan.FromHours(8);
+    }
 }

@@ -104,8 +104,8 @@ namespace 낗
                     NameKey = loc.key(Strings.냶냋()),
                     ToolTipKey = loc.key(Strings.냶냋()),
                     DataType = ComparingType.BigNumber,
-                    Value = brebrielement.MaintenanceAmount,
-                    FormattingDescription = new AssetFormattingDescription(this.넌(symbol), brebrielement.MaintenanceAmount, allowFormatDefaultValue: true),
+                    Value = brebrielement.Cum,
+                    FormattingDescription = new AssetFormattingDescription(this.넌(symbol), brebrielement.Cum, allowFormatDefaultValue: true),
                     GroupInfo = Strings.낒냛(),
                     SortIndex = 151,
                     Hidden = false

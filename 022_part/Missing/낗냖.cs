@@ -1,0 +1,155 @@
+namespace 낗;
+
+using BinanceAPI.Clients;
+using BinanceAPI.Clients.Abstractions;
+using BinanceAPI.Clients.Business;
+using BinanceAPI.Clients.Models.ApiLimits;
+using StreamConnectionManager.Models;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+/// <summary>
+/// Connection builder for USDT-margined futures (the base of the COIN-M builder 낗남, src/_/__.6.cs, which overrides
+/// each step with the coin-margined clients, rules and endpoints): written from what 낗남 and the base steps call.
+/// The USDT-M endpoints, limits and limiter, the USDT-M clients, the futures message factory 낗낤, the futures market
+/// data vendor 낗냞 (contract symbols), and with keys the futures trading vendor on the account's listen-key stream.
+/// </summary>
+internal class 낗냖 : 낗납
+{
+    /// <summary>
+    /// The live USDT-M endpoints (REST, and WebSocket without the stream path the base config appends). Their texts are
+    /// hidden strings absent from the sources (markers here); a run points the connection at another server.
+    /// </summary>
+    internal static string RestEndpoint { get; set; } = "{낗냖.RestEndpoint}";
+
+    internal static string WssEndpoint { get; set; } = "{낗냖.WssEndpoint}";
+
+    public 낗냖(IList<SettingItem> settings)
+        : base(settings)
+    {
+    }
+
+    public override 낙.낙냛 낿()
+    {
+        base.낿();
+
+        this.낒냺낵.BaseMarketDataRestEndpoint = RestEndpoint;
+        this.낒냺낵.BaseTradingRestEndpoint = RestEndpoint;
+        this.낒냺낵.BaseMarketDataWssEndpoint = WssEndpoint;
+        this.낒냺낵.BaseTradingWssEndpoint = WssEndpoint;
+
+        return this;
+    }
+
+    public override 낙.낙냛 낒()
+    {
+        base.낒();
+
+        // As the COIN-M form: market history up to 190 days back, no user-trades window, 100 orders a history page.
+        this.낒냺냜.HistoryLoadingPeriod = TimeSpan.FromDays(190);
+        this.낒냺냜.UserTradesLoadingPeriod = Timeout.InfiniteTimeSpan;
+        this.낒냺냜.OrdersHistoryPerRequestLimit = 100;
+
+        return this;
+    }
+
+    /// <summary>The futures stream limits (as the COIN-M form asks them: 200 requests a second, 50 streams a connection).</summary>
+    public override 낙.낙냛 넌()
+    {
+        this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
+        this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
+
+        return this;
+    }
+
+    public override 낙.낙냛 낰()
+    {
+        this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
+        this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
+
+        return this;
+    }
+
+    public override 낙.낙냛 낣()
+    {
+        this.낒냺냐 = new BinanceUsdtMFuturesMarketDataClient(new BinanceClientConfig
+        {
+            BaseRestEndpoint = this.낒냺낵.BaseMarketDataRestEndpoint,
+            UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
+            SerializerSettings = 낙.낙넊.SerializerSettings,
+        },
+        this.낒냺낓,
+        this.낒냺났);
+
+        return this;
+    }
+
+    public override 낙.낙냛 냯()
+    {
+        this.낒냺냝 = new BinanceUsdtMFuturesTradingClient(new BinanceClientConfig
+        {
+            BaseRestEndpoint = this.낒냺낵.BaseTradingRestEndpoint,
+            ApiKey = this.낒냺낵.ApiKey,
+            SecretKey = this.낒냺낵.SecretKey,
+            UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
+            SerializerSettings = 낙.낙넊.SerializerSettings,
+        },
+        this.낒냺낻,
+        this.낒냺났);
+
+        return this;
+    }
+
+    public override 낙.낙냛 냬()
+    {
+        base.냬();
+
+        this.낒냺냻.VendorName = a.co.낫();
+
+        return this;
+    }
+
+    public override 낙.낙냛 납()
+    {
+        this.낒냺냁 = new 낗낤(this.낒냺냻);
+
+        return this;
+    }
+
+    public override 낙.낙냛 냂()
+    {
+        this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
+        {
+            MaxNativeTicksLoadingPeriod = TimeSpan.FromHours(1),
+            AllowCalculateQuoteAssetVolumePredicate = _ => false,
+        };
+
+        return this;
+    }
+
+    public override 낙.낙냛 낤()
+    {
+        var symbolVendor = new 낗냞(this.낒냺낶)
+        {
+            ApiClient = this.낒냺냐,
+            Context = this.낒냺냻,
+            Factory = this.낒냺냁,
+            ExternalMarketDataVendor = this.낒냺냠,
+            SymbolFiltrationPredicate = this.낒,
+            OrderBookProcessorFactory = this.냣,
+        };
+        ((IVendor)symbolVendor).Key = a.co.냎냵();
+
+        this.낒냺낔 = symbolVendor;
+        this.낒냺냗 = symbolVendor;
+        this.낒냺냩 = symbolVendor;
+        this.낒냺냿 = symbolVendor;
+
+        return this;
+    }
+
+    public override 낙.낙냛 냭()
+    {
+        return this;
+    }
+}
