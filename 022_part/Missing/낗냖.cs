@@ -135,7 +135,9 @@ internal class 낗냖 : 낗납
             Context = this.낒냺냻,
             Factory = this.낒냺냁,
             ExternalMarketDataVendor = this.낒냺냠,
-            SymbolFiltrationPredicate = this.낒,
+            // USDT-M contracts report their state in "status" as spot symbols do (the contract-status test 낒 is COIN-M's,
+            // whose contracts report "contractStatus").
+            SymbolFiltrationPredicate = this.낿,
             OrderBookProcessorFactory = this.냣,
         };
         ((IVendor)symbolVendor).Key = a.co.냎냵();

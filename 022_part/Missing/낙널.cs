@@ -44,6 +44,8 @@ internal partial class 낙널
             ProductAssetId = symbol.BaseAsset,
             QuotingCurrencyAssetID = symbol.QuoteAsset,
             LotSize = 1,
+            // The futures factory (낗낤) adds the contract's items to the base's list.
+            SymbolAdditionalInfo = new List<AdditionalInfoItem>(),
         };
 
         if (price?.TickSize is > 0)

@@ -21,7 +21,7 @@ using static BinanceServer.MarketState;
 
 namespace BinanceServer;
 
-public sealed class BinanceTestServer : IAsyncDisposable
+public sealed partial class BinanceTestServer : IAsyncDisposable
 {
     public const string WeightHeader = "x-mbx-used-weight-1m";
 
@@ -105,6 +105,8 @@ public sealed class BinanceTestServer : IAsyncDisposable
         Rest("GET", "/papi/v1/cm/openOrders", 1, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "cm", false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)CmOrder(o)).ToArray())));
         Rest("GET", "/papi/v1/cm/conditional/openOrders", 1, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "cm", true, TradingState.Get(p, "symbol")).Select(o => (JsonNode)CmOrder(o)).ToArray())));
 
+        MapUsdtFutures();
+
         // ---- WebSockets ----
         app.Map("/stream", (Func<HttpContext, Task>)(ctx => WebSocketSession(ctx, MarketStreamRequest)));
         app.Map("/ws-api/v3", (Func<HttpContext, Task>)(ctx => WebSocketSession(ctx, UserDataRequest)));
@@ -117,7 +119,7 @@ public sealed class BinanceTestServer : IAsyncDisposable
         app.MapMethods(path, [method], async (HttpContext ctx) =>
         {
             Requests.Enqueue($"{method} {path}");
-            var used = AddWeight(path == "/api/v3/depth" ? DepthWeight(ctx) : weight);
+            var used = AddWeight(path is "/api/v3/depth" or "/fapi/v1/depth" ? DepthWeight(ctx) : weight);
             ctx.Response.Headers[WeightHeader] = used.ToString();
 
             int status = 200;

@@ -41,9 +41,9 @@ public class BinanceVendorTests
     [Fact]
     public void Connect_is_refused_for_the_markets_whose_builders_are_not_in_the_build()
     {
-        // The trading profile is USDT-M futures: its builder stands on bases absent from the sources, so the settings
-        // cannot be turned into components.
-        var info = BinanceConnections().Single(i => i.Name == "{낫}");
+        // COIN-M futures: its builder stands on bases absent from the sources, so the settings cannot be turned into
+        // components.
+        var info = BinanceConnections().Single(i => i.Name == "{낛}");
         var connection = Core.Instance.Connections.CreateConnection(info, info.Settings);
 
         var result = connection.Connect();
