@@ -31,4 +31,7 @@ public enum AdditionalInfoItemFormatingType
     ManuallyTriggered = 22,
     /// <summary>An amount in the asset the item names (CustomAssetID).</summary>
     CustomAsset = AssetAmount,
+    // 022's futures account items: a count of orders or positions, a price-like amount
+    Count = Double,
+    Price = Double,
 }

@@ -54,4 +54,6 @@ public enum ComparingType
     DateAndTime = DateTime,
     // 022's futures symbol info: a large amount (sorted as a number)
     BigNumber = Double,
+    // 022's futures account items: a number coloured by its sign (sorted as a number)
+    Colorfull = Double,
 }

@@ -43,4 +43,6 @@ public enum NettingType
     PartialNetting = 140,
     // the scalper position info (h/scalper): netting off, long and short legs side by side
     Off = MultiPosition,
+    // 022's futures position mode selector: hedge mode (long and short positions of a symbol side by side)
+    NetAndHedge = MultiPosition,
 }

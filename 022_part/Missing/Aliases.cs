@@ -9,3 +9,11 @@ global using 낙냑 = 낙.SymbolPriorityComparer;
 global using 낗냡 = BinanceVendor.StreamProviders.UserDataStreams.UserDataStreamBase;
 // 022 futures: the close-order worker under its hidden name.
 global using 낙냢 = BinanceVendor.Business.Factories.Workers.BinanceCloseOrderWorker;
+// 022 USDT-M futures: the futures trading vendor (BinanceOrderVendor, on the trading base 낗낭) under its hidden name, and
+// the names it gives the message factory.
+global using 낗냼 = BinanceVendor.BinanceOrderVendor;
+global using BinanceFactory = 낙.낙널;
+global using BinanceOrderFactory = 낗.낗낤;
+global using BinanceAccountWorker = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
+global using PnlCalculationFormula = 낙.낙넃;
+global using PnlCalculationPrice = 낙.낙냔;

@@ -2,5 +2,6 @@
 // names the code calls them by). Declared so the imports resolve.
 namespace BinanceAPI.Enums { }
 namespace BinanceVendor.Models { }
+namespace BinanceVendor.Properties { }
 namespace 낙.낭낭 { }
 namespace 낒낳낒 { }

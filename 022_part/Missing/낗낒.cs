@@ -125,6 +125,9 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
 
     private protected void 낷(string symbolId) => this.orderBooks.TryRemove(symbolId, out _);
 
+    /// <summary>022 futures: a message of the connection's symbols the trading side pushes (symbol info after leverage changes).</summary>
+    internal void Push(Message message) => this.PushMessage(message);
+
     public virtual void OnMessage(StreamMetadata stream, object message)
     {
         switch (message)

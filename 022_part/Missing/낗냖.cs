@@ -49,6 +49,8 @@ internal class 낗냖 : 낗납
         this.낒냺냜.HistoryLoadingPeriod = TimeSpan.FromDays(190);
         this.낒냺냜.UserTradesLoadingPeriod = Timeout.InfiniteTimeSpan;
         this.낒냺냜.OrdersHistoryPerRequestLimit = 100;
+        // The feed the futures account worker and trading vendor tell the USDT-M account by (COIN-M names its own).
+        this.낒냺냜.FeedName = global::BinanceVendor.Resources.AccountFeedFutures;
 
         return this;
     }
@@ -109,9 +111,14 @@ internal class 낗냖 : 낗납
         return this;
     }
 
+    /// <summary>The futures message factory, with the futures account worker and the close-order worker.</summary>
     public override 낙.낙냛 납()
     {
-        this.낒냺냁 = new 낗낤(this.낒냺냻);
+        this.낒냺냁 = new 낗낤(this.낒냺냻)
+        {
+            AccountWorker = new global::BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker(),
+            CloseOrderWorker = new 낙냢(this.낒냺냻),
+        };
 
         return this;
     }
@@ -150,8 +157,27 @@ internal class 낗냖 : 낗납
         return this;
     }
 
+    /// <summary>
+    /// The futures trading vendor (BinanceOrderVendor, 낗냼), only for the trading connection type (as COIN-M): positions,
+    /// leverage, the futures account, orders, on the account's listen-key stream (the base step 낷). The account's
+    /// trade and order history pager (__.8.cs) and the futures balance calculators stand on bases absent from the
+    /// sources and are not in the build: no history loading strategies, no balance calculator factory.
+    /// </summary>
     public override 낙.낙냛 냭()
     {
+        if (this.낒냺낵.ConnectionType != a.co.냡())
+            return this;
+
+        this.낒냺낫 = new 낗냼(this.낒냺낾)
+        {
+            ApiClient = this.낒냺냝,
+            Context = this.낒냺냻,
+            Factory = this.낒냺냁,
+            SymbolVendor = this.낒냺낔,
+            AccountCalculator = new global::BinanceVendor.BinanceAccountCalculator(this.낒냺냻),
+            AccountStreamProcessor = this.낒냺냱,
+        };
+
         return this;
     }
 }

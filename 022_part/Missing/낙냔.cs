@@ -4,4 +4,7 @@ namespace 낙;
 internal enum 낙냔
 {
     낒냰낾 = 2,
+
+    /// <summary>022 futures: the mark price (the PnL price setting's default, 1; 2 is the last price).</summary>
+    MarkPrice = 1,
 }

@@ -29,7 +29,7 @@ internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListe
 
     public 낙낱 Context { get; init; }
 
-    public 낙널 Factory { get; init; }
+    public virtual 낙널 Factory { get; init; }
 
     public string Id { get; }
 
@@ -82,11 +82,21 @@ internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListe
     /// <summary>The account stream failed its check: the sub-vendor counts as disconnected, so the connection's ping says so.</summary>
     private protected void 냶() => this.Disconnected = true;
 
+    /// <summary>
+    /// 022 futures: connects the trading side anew (after its account stream's key expired): disconnect, then connect
+    /// with the connection's token, which reloads the account and subscribes its stream again.
+    /// </summary>
+    private protected void Reconnect()
+    {
+        this.Disconnect();
+        this.Connect(new ConnectRequestParameters { CancellationToken = this.Context.ConnectionCancellation });
+    }
+
     public virtual void OnMessage(StreamMetadata stream, object message)
     {
     }
 
-    public void OnStreamReconnected(StreamConnectionKey streamConnectionKey)
+    public virtual void OnStreamReconnected(StreamConnectionKey streamConnectionKey)
     {
     }
 }

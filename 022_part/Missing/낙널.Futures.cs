@@ -48,4 +48,50 @@ internal partial class 낙널
 
     private DateTime PremiumIndexTime(BinancePremiumIndex premiumIndex)
         => premiumIndex.Time > 0 ? premiumIndex.Time.AsUnixMillisecondsToDateTime() : Core.Instance.TimeUtils.DateTimeUtcNow;
+
+    // ---- the futures trading vendor's names (BinanceOrderVendor) ----
+
+    /// <summary>A symbol's message anew (its leverage, margin type and brackets changed).</summary>
+    public MessageSymbol CreateSymbolInfoMessage(BinanceSymbol symbol) => this.낭(symbol);
+
+    /// <summary>The account's message: the account worker's where the market has one, else the plain account.</summary>
+    public MessageAccount CreateAccountMessage() => this.AccountWorker?.Create(this.낒넆냗) ?? this.낿();
+
+    /// <summary>The exchange's order for an order the platform places.</summary>
+    public BinanceNewOrderQueryParams CreateQueryParams(OrderRequestParameters parameters) => this.낿(parameters);
+
+    /// <summary>
+    /// A protective (stop loss or take profit) order of an entry: a close order of the entry's quantity whose stop price
+    /// is the holder's price, or the reference price moved by the holder's offset (below it for a sell-side stop loss
+    /// and a buy-side take profit, above otherwise).
+    /// </summary>
+    public BinanceNewOrderQueryParams CreateQueryParams(string symbol, Side side, string orderType, decimal price, SlTpHolder holder)
+    {
+        var stopPrice = (decimal)holder.Price;
+        if (holder.PriceMeasurement == PriceMeasurement.Offset)
+        {
+            var below = (side == Side.Sell) == (holder.Type == CloseOrderType.SL);
+            stopPrice = below ? price - stopPrice : price + stopPrice;
+        }
+
+        return this.낿(new BinanceCloseOrderParameters(symbol, side, orderType, stopPrice, (decimal)holder.Quantity));
+    }
+
+    /// <summary>An open position: its side from the amount's sign, keyed by symbol and position side.</summary>
+    public MessageOpenPosition CreateOpenPositionMessage(BinancePosition position) => new(position.Symbol)
+    {
+        PositionId = 낗.낗낤.낿(position.Symbol, position.PositionSide),
+        AccountId = this.AccountId,
+        Side = position.Amount < 0 ? Side.Sell : Side.Buy,
+        Quantity = Math.Abs(position.Amount ?? 0),
+        OpenPrice = position.EntryPrice ?? double.NaN,
+        OpenTime = position.UpdateTime is > 0 ? position.UpdateTime.Value.AsUnixMillisecondsToDateTime() : Core.Instance.TimeUtils.DateTimeUtcNow,
+        LiquidationPrice = position.LiquidationPrice is > 0 ? position.LiquidationPrice.Value : double.NaN,
+    };
+
+    /// <summary>A position that closed (its amount went to zero).</summary>
+    public MessageClosePosition CreateClosedPositionMessage(BinancePosition position) => new()
+    {
+        PositionId = 낗.낗낤.낿(position.Symbol, position.PositionSide),
+    };
 }

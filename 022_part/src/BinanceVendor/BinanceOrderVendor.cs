@@ -22,7 +22,7 @@ using static BinanceVendor.Common.ResponseHelper;
 
 namespace BinanceVendor
 {
-    internal class BinanceOrderVendor : BinanceVendor
+    internal class BinanceOrderVendor : 낗.낗낭
     {
         private readonly HashSet<string> cancelledOrders;
         private readonly object positionLocker;
@@ -114,7 +114,7 @@ namespace BinanceVendor
                 if (token.IsCancellationRequested)
                     return ConnectionResult.CreateCancelled(Strings.Text.Cancelled());
 
-                Context.Cache.NettingType = positionMode.DualSidePosition ? NettingType.Hedge : NettingType.OneWay;
+                Context.Cache.NettingType = positionMode.IsDualSidePosition ? NettingType.Hedge : NettingType.OneWay;
                 // Multi-asset mode and asset indices are only loaded for the coin-margined feed,
                 // and only when the client supports them.
                 if (Context.Settings.FeedName == Strings.Text.BinanceCoinF() && ApiClient_mrg != null)
@@ -126,7 +126,7 @@ namespace BinanceVendor
                     if (token.IsCancellationRequested)
                         return ConnectionResult.CreateCancelled(Strings.Text.Cancelled());
 
-                    Context.Cache.MarginMode = multiAssetsMarginResult.IsMultiAssetsModeEnabled ? Strings.Text.MultiAssets() : Strings.Text.SingleAsset();
+                    Context.Cache.MarginMode = multiAssetsMarginResult.IsMultiAssetsMargin ? Strings.Text.MultiAssets() : Strings.Text.SingleAsset();
                     progress.Report(Strings.Text.GettingAssetIndices());
                     var assetIndices = GetSync(ApiClient_mrg.GetAssetIndicesAsync(token: token), out error);
                     if (error != null)
@@ -370,7 +370,7 @@ namespace BinanceVendor
                 if (error != null)
                     PushMessage(MessageDealTicket.CreateRefuseDealTicket($"{error}{Strings.Text.SymbolPrefix()}{symbol}{Strings.Text.SymbolSuffix()}"));
                 if (response != null)
-                    OnOrderUpdated(response, Strings.Text.New(), false);
+                    낿(response, Strings.Text.New(), false);
             }, token);
         }
 
@@ -462,12 +462,12 @@ namespace BinanceVendor
             return new MarginInfo(settings.ToArray());
         }
 
-        private protected override void CancelOrders(string symbol, string[] ids, bool? isEmulated, CancellationToken token)
+        private protected override void 낿(string symbol, string[] ids, bool? isEmulated, CancellationToken token)
         {
             // With no ids, cancellation is left entirely to the base implementation.
             if (ids == null || ids.Length == 0)
             {
-                base.CancelOrders(symbol, ids, isEmulated, token);
+                base.낿(symbol, ids, isEmulated, token);
                 return;
             }
 
@@ -487,7 +487,7 @@ namespace BinanceVendor
             {
                 var idsChunk = ids.Skip(i).Take(Math.Min(maxIDsParam, ids.Length - i)).Select(long.Parse).ToArray();
                 var result = GetSync(ApiClient_trd.CancelOrdersAsync(symbol, idsChunk, token: token), out var error);
-                TaskResult(symbol, result, error);
+                낿(symbol, result, error);
             }
         }
 
@@ -505,7 +505,7 @@ namespace BinanceVendor
             // A single cancel result is wrapped as a one-element cancel-all result so that
             // TaskResult handles both paths alike. A response without a symbol is treated as no
             // result.
-            TaskResult(symbol, result != null && !string.IsNullOrEmpty(result.Symbol) ? new BinanceCancelAllOrdersResult { Orders = new[] { result } } : null, error);
+            낿(symbol, result != null && !string.IsNullOrEmpty(result.Symbol) ? new BinanceCancelAllOrdersResult { Orders = new[] { result } } : null, error);
         }
 
         public override IList<MessageReportType> GetReportsMetaData(CancellationToken token)
@@ -547,7 +547,7 @@ namespace BinanceVendor
             };
         }
 
-        private protected override void OnStreamDataReceived(StreamMetadata metadata, object data)
+        private protected override void 낿(StreamMetadata metadata, object data)
         {
             switch (data)
             {
@@ -561,7 +561,7 @@ namespace BinanceVendor
                     OnAccountConfigUpdate(configUpdate);
                     break;
                 default:
-                    base.OnStreamDataReceived(metadata, data);
+                    base.낿(metadata, data);
                     break;
             }
         }
@@ -610,7 +610,7 @@ namespace BinanceVendor
             OnSymbolConfigurationChanged(leverage.Symbol, Context.ConnectionCancellation);
         }
 
-        private protected override void OnExecutionReceived(BinanceExecution e)
+        private protected override void 낿(BinanceExecution e)
         {
             // Only CONDITIONAL executions with FILLED status are recorded. This set is what
             // CreateStopOrdersIfNeeded polls, so changing the condition changes when protective
@@ -618,10 +618,10 @@ namespace BinanceVendor
             // the vendor.
             if (e.OrderType == Strings.Text.CONDITIONAL() && e.Status == Strings.Text.FILLED())
                 cancelledOrders.Add(e.OrderId.ToString());
-            base.OnExecutionReceived(e);
+            base.낿(e);
         }
 
-        private protected override void OnAccountUpdated(BinanceAccountUpdate e)
+        private protected override void 낿(BinanceAccountUpdate e)
         {
             // Events without futures data, such as other account update kinds, are ignored.
             if (e.FuturesAccountUpdateData == null)

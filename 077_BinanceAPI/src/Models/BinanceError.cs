@@ -25,6 +25,14 @@ namespace BinanceAPI.Models
             return $"{error.Code}: {error.Message}";
         }
 
+        /// <summary>
+        /// A result carrying the exchange's refusal (one order of a batch) in the same form.
+        /// </summary>
+        public static string Format(BinanceResult result)
+        {
+            return $"{result.Code}: {result.Message}";
+        }
+
         public override string ToString()
         {
             return Format(this);

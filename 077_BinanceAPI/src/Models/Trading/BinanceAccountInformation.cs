@@ -48,6 +48,10 @@ public class BinanceAccountInformation
     [DataMember(Name = "availableBalance")]
     public double TotalFuturesAvailableBalance { get; set; }
 
+    /// <summary>Futures: whether the account margins all positions with all its assets (multi-assets mode).</summary>
+    [DataMember(Name = "multiAssetsMargin")]
+    public bool IsMultiAssetsModeEnabled { get; set; }
+
     /// <summary>
     /// Maintenance margin as a percent of the margin balance; NaN while the margin balance is 0.
     /// </summary>

@@ -7,6 +7,7 @@ using BinanceAPI.Models.Trading;
 using BinanceVendor.Properties;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
 using 낙;
 
 namespace BinanceVendor.Business.Factories.Workers;
