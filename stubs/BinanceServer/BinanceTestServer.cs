@@ -106,6 +106,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         Rest("GET", "/papi/v1/cm/conditional/openOrders", 1, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "cm", true, TradingState.Get(p, "symbol")).Select(o => (JsonNode)CmOrder(o)).ToArray())));
 
         MapUsdtFutures();
+        MapUsdtFuturesTrading();
 
         // ---- WebSockets ----
         app.Map("/stream", (Func<HttpContext, Task>)(ctx => WebSocketSession(ctx, MarketStreamRequest)));
@@ -407,6 +408,12 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
             if (method == "UNSUBSCRIBE")
             {
                 session.Streams.Remove(name);
+                continue;
+            }
+            if (IsListenKey(name))
+            {
+                // an account's user-data stream (USDT-M futures): its events come as they happen
+                session.Streams.Add(name);
                 continue;
             }
             var data = StreamData(name);

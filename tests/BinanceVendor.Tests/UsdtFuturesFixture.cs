@@ -30,7 +30,7 @@ public sealed class UsdtFuturesFixture : IDisposable
         var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == Profile);
         var connection = Core.Instance.Connections.CreateConnection(info, settings.Count == 0 ? info.Settings : settings);
         var result = connection.Connect();
-        Assert.True(result.Success, result.Message);
+        Assert.True(result.Success, result.Message + " | " + string.Join(", ", Server.Requests.TakeLast(6)));
         return connection;
     }
 
