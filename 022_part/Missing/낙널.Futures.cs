@@ -15,7 +15,7 @@ using TradingPlatform.BusinessLayer.Integration;
 /// </summary>
 internal partial class 낙널
 {
-    /// <summary>Builds the account message where a market's account differs (futures, portfolio margin).</summary>
+    /// <summary>Builds the account message where a market's account differs (futures, portfolio margin): the factory's account (낿).</summary>
     public IBinanceFactoryWorker<낙낱, MessageAccount> AccountWorker { get; init; }
 
     /// <summary>Turns a close order into the exchange's order.</summary>
@@ -55,7 +55,17 @@ internal partial class 낙널
     public MessageSymbol CreateSymbolInfoMessage(BinanceSymbol symbol) => this.낭(symbol);
 
     /// <summary>The account's message: the account worker's where the market has one, else the plain account.</summary>
-    public MessageAccount CreateAccountMessage() => this.AccountWorker?.Create(this.낒넆냗) ?? this.낿();
+    public MessageAccount CreateAccountMessage() => this.낿();
+
+    /// <summary>
+    /// The account worker's account under the connection's account id: the id its orders, positions and balances
+    /// carry (the worker's own id is a hidden string, and two ids would make the platform list two accounts).
+    /// </summary>
+    private protected MessageAccount OwnAccount(MessageAccount account)
+    {
+        account.AccountId = this.AccountId;
+        return account;
+    }
 
     /// <summary>The exchange's order for an order the platform places.</summary>
     public BinanceNewOrderQueryParams CreateQueryParams(OrderRequestParameters parameters) => this.낿(parameters);

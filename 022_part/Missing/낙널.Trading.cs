@@ -18,7 +18,7 @@ internal partial class 낙널
     private protected string AccountId => this.낒넆냗.VendorName;
 
     /// <summary>The account: named as the user chose, else by its id.</summary>
-    public virtual MessageAccount 낿() => new MessageCryptoAccount
+    public virtual MessageAccount 낿() => this.AccountWorker is { } worker ? this.OwnAccount(worker.Create(this.낒넆냗)) : new MessageCryptoAccount
     {
         AccountId = this.AccountId,
         AccountName = string.IsNullOrEmpty(this.낒넆냗.Settings?.AccountCustomName) ? this.AccountId : this.낒넆냗.Settings.AccountCustomName,

@@ -333,7 +333,12 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
     {
         public HashSet<string> Streams { get; } = new(StringComparer.Ordinal);
         public Account Account { get; set; }
+        /// <summary>The session's socket and the lock its sends take (replies and pushed events share it).</summary>
+        public WebSocket Socket { get; set; }
+        public SemaphoreSlim SendLock { get; } = new(1, 1);
     }
+
+    private readonly ConcurrentDictionary<WsSession, byte> wsSessions = new();
 
     /// <summary>Reads one JSON request per text frame and writes back what the handler computes for it.</summary>
     private async Task WebSocketSession(HttpContext ctx, WsHandler handler)
@@ -345,7 +350,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         }
 
         using var socket = await ctx.WebSockets.AcceptWebSocketAsync();
-        var session = new WsSession();
+        var session = new WsSession { Socket = socket };
+        wsSessions[session] = 0;
         var buffer = new byte[64 * 1024];
         try
         {
@@ -377,12 +383,51 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
                 }
 
                 foreach (var reply in replies)
-                    await socket.SendAsync(Encoding.UTF8.GetBytes(reply.ToJsonString()), WebSocketMessageType.Text, true, ctx.RequestAborted);
+                    await SendAsync(session, reply, ctx.RequestAborted);
             }
         }
         catch (Exception e) when (e is WebSocketException or OperationCanceledException)
         {
             // the client went away
+        }
+        finally
+        {
+            wsSessions.TryRemove(session, out _);
+        }
+    }
+
+    private static async Task SendAsync(WsSession session, JsonNode message, CancellationToken token)
+    {
+        await session.SendLock.WaitAsync(token);
+        try
+        {
+            await session.Socket.SendAsync(Encoding.UTF8.GetBytes(message.ToJsonString()), WebSocketMessageType.Text, true, token);
+        }
+        finally
+        {
+            session.SendLock.Release();
+        }
+    }
+
+    /// <summary>Sends an event to every session subscribed to one of the given streams (an account's listen keys).</summary>
+    private void Push(IEnumerable<string> streams, JsonNode message)
+    {
+        var names = streams.ToHashSet(StringComparer.Ordinal);
+        foreach (var session in wsSessions.Keys)
+        {
+            lock (session.Streams)
+            {
+                if (!session.Streams.Overlaps(names))
+                    continue;
+            }
+            try
+            {
+                SendAsync(session, message.DeepClone(), CancellationToken.None).GetAwaiter().GetResult();
+            }
+            catch (Exception e) when (e is WebSocketException or ObjectDisposedException)
+            {
+                // the session is closing
+            }
         }
     }
 
@@ -407,13 +452,15 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         {
             if (method == "UNSUBSCRIBE")
             {
-                session.Streams.Remove(name);
+                lock (session.Streams)
+                    session.Streams.Remove(name);
                 continue;
             }
             if (IsListenKey(name))
             {
                 // an account's user-data stream (USDT-M futures): its events come as they happen
-                session.Streams.Add(name);
+                lock (session.Streams)
+                    session.Streams.Add(name);
                 continue;
             }
             var data = StreamData(name);
@@ -422,7 +469,10 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
                 yield return new JsonObject { ["error"] = Error(2, $"Invalid request: unknown stream {name}"), ["id"] = id };
                 yield break;
             }
-            if (session.Streams.Add(name))
+            bool added;
+            lock (session.Streams)
+                added = session.Streams.Add(name);
+            if (added)
                 messages.Add(new JsonObject { ["stream"] = name, ["data"] = data });
         }
 

@@ -101,6 +101,8 @@ public sealed partial class BinanceTestServer
             if (order.Status == "FILLED")
                 ApplyFill(account, s, order);
         }
+        if (order.Status == "FILLED")
+            PushAccountUpdate(account, s, "ORDER");
         return order;
     }
 
@@ -125,6 +127,31 @@ public sealed partial class BinanceTestServer
                 position.EntryPrice = fillPrice;
         }
         position.UpdateTime = order.UpdateTime;
+    }
+
+    /// <summary>The user-data event of a changed account: its wallet and the symbol's position, to its listen keys' streams.</summary>
+    private void PushAccountUpdate(Account account, SymbolInfo s, string reason)
+    {
+        JsonNode update;
+        lock (Trading.Lock)
+        {
+            var position = Position(account, s.Symbol);
+            update = new JsonObject
+            {
+                ["e"] = "ACCOUNT_UPDATE", ["E"] = Now, ["T"] = position.UpdateTime,
+                ["a"] = new JsonObject
+                {
+                    ["m"] = reason,
+                    ["B"] = new JsonArray(new JsonObject { ["a"] = "USDT", ["wb"] = D(Wallet(account).Free), ["cw"] = D(Wallet(account).Free), ["bc"] = "0" }),
+                    ["P"] = new JsonArray(new JsonObject
+                    {
+                        ["s"] = s.Symbol, ["pa"] = D(position.Amount), ["ep"] = D(position.EntryPrice), ["cr"] = "0", ["up"] = D(UnrealizedProfit(account, s)),
+                        ["mt"] = "cross", ["iw"] = "0", ["ps"] = "BOTH",
+                    }),
+                },
+            };
+        }
+        Push(listenKeys.Where(k => k.Value == account).Select(k => k.Key), update);
     }
 
     private Balance Wallet(Account account)

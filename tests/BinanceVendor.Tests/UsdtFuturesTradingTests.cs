@@ -56,8 +56,8 @@ public sealed class UsdtFuturesTradingTests
         Assert.Contains("GET /fapi/v2/account", fixture.Server.Requests);
         Assert.Contains("POST /fapi/v1/listenKey", fixture.Server.Requests);
 
-        SpotFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.ConnectionId == connection.Id), "the position");
-        var position = Core.Instance.Positions.Single(p => p.ConnectionId == connection.Id);
+        SpotFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSDT"), "the position");
+        var position = Core.Instance.Positions.Single(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSDT");
         Assert.Equal(("BTCUSDT", Side.Buy, 0.5, 29000d), (position.Symbol.Id, position.Side, position.Quantity, position.OpenPrice));
     }
 
@@ -100,5 +100,28 @@ public sealed class UsdtFuturesTradingTests
 
         Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
         Assert.Contains("Margin is insufficient", placed.Message);
+    }
+
+    [Fact]
+    public void A_filled_market_order_opens_a_position_the_account_stream_brings()
+    {
+        var connection = Trading();
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = connection.BusinessObjects.GetSymbol("ETHUSDT"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Sell,
+            OrderTypeId = OrderType.Limit, Price = 1990, Quantity = 2, TimeInForce = TimeInForce.GTC,
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+
+        // The sell crosses the book and fills at the best bid; the exchange's account update reaches the platform.
+        SpotFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.ConnectionId == connection.Id && p.Symbol.Id == "ETHUSDT"), "the ETH position");
+        var position = Core.Instance.Positions.Single(p => p.ConnectionId == connection.Id && p.Symbol.Id == "ETHUSDT");
+        Assert.Equal((Side.Sell, 2d, 1999.99), (position.Side, position.Quantity, position.OpenPrice));
+
+        // The account the update re-sends (the futures account worker's) is the one the position belongs to: one
+        // account, holding the wallet.
+        var account = Assert.Single(connection.BusinessObjects.Accounts);
+        Assert.Equal((account.Id, 10000d), (position.Account.Id, account.Balance));
     }
 }
