@@ -46,4 +46,6 @@ public enum NettingType
     // 023's WOO X trading vendor (h/wooxtrade): one-way mode nets per symbol, hedge mode keeps a position per side
     OnePositionPerSymbol = OnePosition,
     OnePositionPerSide = MultiPosition,
+    // 022's futures position mode selector: hedge mode (long and short positions of a symbol side by side)
+    NetAndHedge = MultiPosition,
 }
