@@ -1,6 +1,6 @@
 // Chart area: namespaces that the chart, ladder and drawing files import and that no file of the repository fills
 // (declared so the imports resolve; the types that stood in them are not in the repository).
-namespace ChartInfo.Text.TextLiterals { }
+// (ChartInfo.Text.TextLiterals is a class now: Missing/ChartInfo/ChartInfo.cs)
 namespace CustomScalper.Components { }
 namespace CustomScalper.Models { }
 namespace CustomScalper.Providers { }

@@ -2,7 +2,7 @@ using System;
 using System.Drawing;
 using ChartWidgets;
 using Localization;
-using Rendering;
+using DrawingHelpers;
 using TradingPlatform.BusinessLayer.Chart;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
@@ -394,25 +394,25 @@ namespace ChartControls
 			{
 				if (this.State == WidgetState.Normal)
 				{
-					Painter.DrawTextBox(graphics, this.ClientRectangle, this.Text, this.Font, this.activeBackgroundBrushNormal, this.activeBorderPenNormal, this.ActiveTextColorNormal, this.stringFormat, 2);
+					GraphicsDrawingExtensions.DrawRoundedRectangle(graphics, this.ClientRectangle, this.Text, this.Font, this.activeBackgroundBrushNormal, this.activeBorderPenNormal, this.ActiveTextColorNormal, this.stringFormat, 2);
 				}
 				else if (this.State == WidgetState.Hovered)
 				{
-					Painter.DrawTextBox(graphics, this.ClientRectangle, this.Text, this.Font, this.activeBackgroundBrushHovered, this.activeBorderPenHovered, this.ActiveTextColorHovered, this.stringFormat, 2);
+					GraphicsDrawingExtensions.DrawRoundedRectangle(graphics, this.ClientRectangle, this.Text, this.Font, this.activeBackgroundBrushHovered, this.activeBorderPenHovered, this.ActiveTextColorHovered, this.stringFormat, 2);
 				}
 			}
 			else if (this.State == WidgetState.Normal)
 			{
-				Painter.DrawTextBox(graphics, this.ClientRectangle, this.Text, this.Font, this.backgroundBrushNormal, this.borderPenNormal, this.textColorNormal, this.stringFormat, 2);
+				GraphicsDrawingExtensions.DrawRoundedRectangle(graphics, this.ClientRectangle, this.Text, this.Font, this.backgroundBrushNormal, this.borderPenNormal, this.textColorNormal, this.stringFormat, 2);
 			}
 			else if (this.State == WidgetState.Hovered)
 			{
-				Painter.DrawTextBox(graphics, this.ClientRectangle, this.Text, this.Font, this.backgroundBrushHovered, this.borderPenHovered, this.textColorHovered, this.stringFormat, 2);
+				GraphicsDrawingExtensions.DrawRoundedRectangle(graphics, this.ClientRectangle, this.Text, this.Font, this.backgroundBrushHovered, this.borderPenHovered, this.textColorHovered, this.stringFormat, 2);
 			}
 			// Kept apart from the chain above so Pressed always shows the clicked colors.
 			if (this.State == WidgetState.Pressed)
 			{
-				Painter.DrawTextBox(graphics, this.ClientRectangle, this.Text, this.Font, this.clickedBackgroundBrush, this.clickedBorderPen, this.clickedTextColor, this.stringFormat, 2);
+				GraphicsDrawingExtensions.DrawRoundedRectangle(graphics, this.ClientRectangle, this.Text, this.Font, this.clickedBackgroundBrush, this.clickedBorderPen, this.clickedTextColor, this.stringFormat, 2);
 			}
 		}
 

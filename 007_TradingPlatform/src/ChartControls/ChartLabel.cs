@@ -1,7 +1,7 @@
 using System.Drawing;
 using ChartWidgets;
 using Localization;
-using Rendering;
+using DrawingHelpers;
 using TradingPlatform.PresentationLayer.Plugins;
 
 namespace ChartControls
@@ -96,13 +96,13 @@ namespace ChartControls
 			this.UpdateLayout(graphics, x, y);
 			// The fixed 5 and 2 arguments match the themed overload below, so both overloads
 			// render the same shape.
-			Painter.DrawTextBox(graphics, this.ClientRectangle, 5, this.Text, backgroundBrush, textColor, this.borderPen, false, this.stringFormat, font, false, false, 2);
+			GraphicsDrawingExtensions.DrawRoundedRectangle(graphics, this.ClientRectangle, 5, this.Text, backgroundBrush, textColor, this.borderPen, false, this.stringFormat, font, false, false, 2);
 		}
 
 		public override void Draw(Graphics graphics, int x, int y)
 		{
 			this.UpdateLayout(graphics, x, y);
-			Painter.DrawTextBox(graphics, this.ClientRectangle, 5, this.Text, this.backgroundBrush, this.TextColor, this.borderPen, false, this.stringFormat, this.Font, false, false, 2);
+			GraphicsDrawingExtensions.DrawRoundedRectangle(graphics, this.ClientRectangle, 5, this.Text, this.backgroundBrush, this.TextColor, this.borderPen, false, this.stringFormat, this.Font, false, false, 2);
 		}
 
 		public override void ApplyTheme()

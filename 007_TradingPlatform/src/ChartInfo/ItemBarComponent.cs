@@ -3,12 +3,13 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using ChartInfo.Base;
+using DrawingHelpers;
 using ChartInfo.Common;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 using static ChartInfo.Text.TextLiterals;
-using Fonts = TradingPlatform.PresentationLayer.Plugins.Resources.Fonts;
+using PluginResources = TradingPlatform.PresentationLayer.Plugins.Resources;
 
 namespace ChartInfo
 {
@@ -48,7 +49,7 @@ namespace ChartInfo
 
         protected override void OnDrawBackground(Graphics g, ChartWindow w)
         {
-            DrawHelper.ContainerArea(g, Bounds, 10, backGround, brushBAR, Color.Empty, new Pen(Application.Instance.Themes.SelectedTheme.AccentColor), false, null, null, false, false, 2);
+            GraphicsDrawingExtensions.DrawRoundedRectangle(g, Bounds, 10, backGround, brushBAR, Color.Empty, new Pen(Application.Instance.Themes.SelectedTheme.AccentColor), false, null, null, false, false, 2);
         }
 
         protected override void OnCalculateBounds(Graphics g, ChartWindow w, List<ItemColumn> values)
@@ -125,7 +126,7 @@ namespace ChartInfo
             if (r.IsEmpty)
                 return;
 
-            g.DrawString(item.FormattedLabel(ShortMode), LabelFont, BRUSHLABEL, r, textFormat);
+            g.DrawString(item.GetLabel(ShortMode), LabelFont, BRUSHLABEL, r, textFormat);
 
             // Values line up in a column that starts after the widest label.
             curLeft += MAX_WIDTH_LEFT;
@@ -147,8 +148,8 @@ namespace ChartInfo
 
         public override void Init()
         {
-            LabelFont = Fonts.UbuntuBold8;
-            ValueFont = Fonts.UbuntuBold8;
+            LabelFont = PluginResources.Fonts.UbuntuBold8;
+            ValueFont = PluginResources.Fonts.UbuntuBold8;
 
             BRUSHBACK = new SolidBrush(Application.Instance.Themes.SelectedTheme.PrimaryBackColor);
             BRUSHTEXT = new SolidBrush(Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
@@ -214,7 +215,7 @@ namespace ChartInfo
                 Bounds.Width - 2,
                 RowHeight * data.Count + Y_BACKGROUND_MARGIN);
 
-            DrawHelper.ContainerArea(g, margins, 10, backGround, brushBAR, Color.Empty, null, false, null, null, RectangleEdgeFilter.TopLeft | RectangleEdgeFilter.TopRight, default(Point), 2, 0);
+            GraphicsDrawingExtensions.DrawRoundedRectangle(g, margins, 10, backGround, brushBAR, Color.Empty, null, false, null, null, RectangleEdgeFilter.TopLeft | RectangleEdgeFilter.TopRight, default(Point), 2, 0);
 
             // The header background is drawn even when there are no header items, leaving a strip
             // of Y_BACKGROUND_MARGIN height.
@@ -228,7 +229,7 @@ namespace ChartInfo
                 var item = data[k];
                 if (item is RangesWithHeaderItem { DrawLabel: true })
                 {
-                    string label = item.FormattedLabel(ShortMode);
+                    string label = item.GetLabel(ShortMode);
 
                     // Draw Label
                     int labelWidth = (int)g.MeasureString(label, ValueFont).Width;

@@ -2,11 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using ChartInfo.Base;
+using DrawingHelpers;
 using ChartInfo.Common;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 using static ChartInfo.Text.TextLiterals;
-using Fonts = TradingPlatform.PresentationLayer.Plugins.Resources.Fonts;
+using PluginResources = TradingPlatform.PresentationLayer.Plugins.Resources;
 
 namespace ChartInfo
 {
@@ -71,7 +72,7 @@ namespace ChartInfo
             r.Location = offsetCenter;
             r.Width = (Bounds.Width - 4);
             r.Height = Bounds.Height;
-            DrawHelper.ContainerArea(g, r, 7, backGround, brushBAR, Color.Empty, null, false, null, null, false, false, 2);
+            GraphicsDrawingExtensions.DrawRoundedRectangle(g, r, 7, backGround, brushBAR, Color.Empty, null, false, null, null, false, false, 2);
         }
 
         protected override void DrawItem(Graphics g, ItemColumn item, ref int curLeft,
@@ -90,7 +91,7 @@ namespace ChartInfo
             if (r.IsEmpty)
                 return;
 
-            g.DrawString(item.FormattedLabel(ShortMode), LabelFont, BRUSHLABEL, r, textFormat);
+            g.DrawString(item.GetLabel(ShortMode), LabelFont, BRUSHLABEL, r, textFormat);
 
             // Uses the cropped width, so the value starts right after the visible part of the
             // label.
@@ -158,8 +159,8 @@ namespace ChartInfo
 
         public override void Init()
         {
-            LabelFont = Fonts.UbuntuMedium8;
-            ValueFont = Fonts.UbuntuMedium8;
+            LabelFont = PluginResources.Fonts.UbuntuMedium8;
+            ValueFont = PluginResources.Fonts.UbuntuMedium8;
             BRUSHTEXT = new SolidBrush(Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
             ;
             BRUSHACCENT = new SolidBrush(Application.Instance.Themes.SelectedTheme.AccentTextColor);

@@ -28,7 +28,7 @@ class TimeValue : ItemColumn, RangesWithHeaderItem
     protected override string GetFormattedValue(InfoWindowData args)
     {
         // The value shown here is the bar index itself, not a formatted time.
-        if (Range.IsOutOfRange(args.BarIndex, Series))
+        if (난.난냮.낿(args.BarIndex, Series))
             return base.GetFormattedValue(args);
 
         return args.BarIndex.ToString();
@@ -50,7 +50,7 @@ class LocationValue : ItemColumn
 
     protected override string GetFormattedValue(InfoWindowData a)
     {
-        if (Range.IsOutOfRange(a.BarIndex, Series))
+        if (난.난냮.낿(a.BarIndex, Series))
             return base.GetFormattedValue(a);
 
         // Reads the series value at slot 9 for this bar.
@@ -84,7 +84,7 @@ class IndexValue : ItemColumn, RangesWithHeaderItem
 
     protected override string GetFormattedValue(InfoWindowData a)
     {
-        if (Range.IsOutOfRange(a.BarIndex, Series))
+        if (난.난냮.낿(a.BarIndex, Series))
             return base.GetFormattedValue(a);
 
         // Counts from the other end of the series, e.g. with 100 bars index 0 shows 99.
@@ -107,7 +107,7 @@ class CloseValue : ItemColumn
 
     protected override string GetFormattedValue(InfoWindowData a)
     {
-        if (Range.IsOutOfRange(a.BarIndex, Series))
+        if (난.난냮.낿(a.BarIndex, Series))
             return base.GetFormattedValue(a);
 
         // Reads the series value at slot 7 for this bar.
@@ -129,15 +129,15 @@ class ChangeValue : ItemColumn
     {
     }
 
-    protected override string LongName => loc.key(nameof(TradingPlatform.BusinessLayer.Resources.lbChangePct));
+    protected override string LongName => loc.key(nameof(Resources.lbChangePct));
 
-    protected override string ShortName => loc.key(nameof(TradingPlatform.BusinessLayer.Resources.lbChangePct));
+    protected override string ShortName => loc.key(nameof(Resources.lbChangePct));
 
     protected override string GetFormattedValue(InfoWindowData a)
     {
         // Both this bar and the one before it must be in range.
-        if (Range.IsOutOfRange(a.BarIndex, Series) ||
-            Range.IsOutOfRange(a.BarIndex - 1, Series))
+        if (난.난냮.낿(a.BarIndex, Series) ||
+            난.난냮.낿(a.BarIndex - 1, Series))
         {
             return base.GetFormattedValue(a);
         }

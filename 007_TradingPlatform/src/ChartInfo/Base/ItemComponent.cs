@@ -141,7 +141,7 @@ namespace ChartInfo.Base
         {
             // Labels are measured with ValueFont, not LabelFont; LABEL_INDENT adds per-layout
             // spacing.
-            return (int)g.MeasureString(item.FormattedLabel(ShortMode), ValueFont).Width + LABEL_INDENT;
+            return (int)g.MeasureString(item.GetLabel(ShortMode), ValueFont).Width + LABEL_INDENT;
         }
 
         protected virtual int CalcWidthOfValues(ItemColumn item, Graphics g)

@@ -79,6 +79,11 @@ namespace 난
     /// <summary>Marks the info window's items that head it (the date and time items).</summary>
     internal interface 난넄
     {
+        /// <summary>Its place among the heads (the info box's head rows are sorted by it).</summary>
+        int HeaderSortIndex { get; }
+
+        /// <summary>Whether its label is drawn before its value in the head.</summary>
+        bool DrawLabel { get; }
     }
 
     /// <summary>One price level of a volume profile: its price and its volume analysis.</summary>

@@ -29,10 +29,10 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 	protected readonly Chart Chart;
 	private ChartWindow chartWindow;
 	private MOUSE_STATE mouseState;
-	private TopTemplate topTemplate;
-	private BottomTemplate bottomTemplate;
-	private ChangesDaySummaryTemplate changesDaySummaryTemplate;
-	private InfoWindowTemplate currentTemplate;
+	private global::ChartInfo.ItemRightComponent topTemplate;
+	private global::ChartInfo.ItemLeftComponent bottomTemplate;
+	private global::ChartInfo.ItemBarComponent changesDaySummaryTemplate;
+	private global::ChartInfo.Base.IInfoComponent currentTemplate;
 	private TemplateRenderer templateRenderer;
 	private ShortTemplate shortTemplate;
 	private InfoWindowTemplateRenderer currentRenderer;
@@ -54,9 +54,9 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 		Chart = chart;
 		chartWindow = window;
 
-		topTemplate = new TopTemplate();
-		bottomTemplate = new BottomTemplate();
-		changesDaySummaryTemplate = new ChangesDaySummaryTemplate();
+		topTemplate = new global::ChartInfo.ItemRightComponent();
+		bottomTemplate = new global::ChartInfo.ItemLeftComponent();
+		changesDaySummaryTemplate = new global::ChartInfo.ItemBarComponent();
 
 		currentTemplate = topTemplate;
 		templateRenderer = new TemplateRenderer(window);
@@ -463,9 +463,9 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 	{
 		base.ThemeChanged(applyToTable);
 
-		topTemplate?.Update();
-		bottomTemplate?.Update();
-		changesDaySummaryTemplate?.Update();
+		topTemplate?.Init();
+		bottomTemplate?.Init();
+		changesDaySummaryTemplate?.Init();
 
 		MainFont = Resources.Fonts.InfoWindowDefault;
 
@@ -842,8 +842,8 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 	/// </summary>
 	public void ClearCache()
 	{
-		topTemplate?.ClearCache();
-		bottomTemplate?.ClearCache();
+		topTemplate?.InitAllocator();
+		bottomTemplate?.InitAllocator();
 	}
 
 	#region Settings Groups
