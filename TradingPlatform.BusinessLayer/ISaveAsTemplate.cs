@@ -10,4 +10,8 @@ public interface ISaveAsTemplate
     void ApplyTemplate(IChartObjectTemplate template);
     void RenameTemplate(IChartObjectTemplate template);
     void RemoveTemplate(IChartObjectTemplate template);
+
+    /// <summary>The settings saved as a template (h/chartinfo: the template managers read them); an object that names none gives its
+    /// current settings.</summary>
+    System.Collections.Generic.IList<SettingItem> DefaultSetting => (this as ICustomizable)?.Settings;
 }

@@ -5,6 +5,7 @@ namespace 난
     using System.Threading;
     using 너;
     using 냣;
+    using Plugins.GroupTabItems;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Plugins;
 
@@ -28,7 +29,7 @@ namespace 난
         /// <summary>
         /// The argument is ignored; the result always comes from GroupName.
         /// </summary>
-        internal 너넊[] GetTemplates(ISaveAsTemplate a)
+        internal TemplateMenuItem[] GetTemplates(ISaveAsTemplate a)
         {
             return base.GetTemplates(GroupName);
         }

@@ -1,5 +1,6 @@
 using 냣;
 using 난;
+using Plugins.GroupTabItems;
 
 namespace 너
 {
@@ -48,7 +49,7 @@ namespace 너
         /// <summary>
         /// Gets the dictionary of loaded templates grouped by group name.
         /// </summary>
-        protected readonly IDictionary<string, IDictionary<string, 너넊>> templatesByGroup;
+        protected readonly IDictionary<string, IDictionary<string, TemplateMenuItem>> templatesByGroup;
 
         /// <summary>
         /// Gets the template type managed by this manager.
@@ -67,7 +68,7 @@ namespace 너
         /// <param name="tp">The template type to manage.</param>
         public TemplateManagerBase(TemplateType tp)
         {
-            this.templatesByGroup = new Dictionary<string, IDictionary<string, 너넊>>();
+            this.templatesByGroup = new Dictionary<string, IDictionary<string, TemplateMenuItem>>();
             this.templateType = tp;
             this.loadingRequired = true;
 
@@ -128,7 +129,7 @@ namespace 너
 
             // An existing group dictionary is cleared and reused rather than replaced.
             if (!templatesByGroup.TryGetValue(groupName, out var templates))
-                templatesByGroup[groupName] = (templates = new Dictionary<string, 너넊>());
+                templatesByGroup[groupName] = (templates = new Dictionary<string, TemplateMenuItem>());
             else
                 templates.Clear();
 
@@ -141,7 +142,7 @@ namespace 너
                 SettingItemGroup group = groups[i];
                 // Entries whose value is not a setting list are skipped.
                 if (group.Value is IList<SettingItem> settings)
-                    templates[group.Name] = new 너넊(group.Name, groupName, settings);
+                    templates[group.Name] = new TemplateMenuItem(group.Name, groupName, settings);
             }
         }
 
@@ -149,10 +150,10 @@ namespace 너
         /// Adds a template to the collection and creates it in the application.
         /// </summary>
         /// <param name="template">The template to add.</param>
-        internal void AddTemplate(너넊 template)
+        internal void AddTemplate(TemplateMenuItem template)
         {
             if (!templatesByGroup.TryGetValue(template.Group, out var groups))
-                templatesByGroup[template.Group] = (groups = new SortedDictionary<string, 너넊>());
+                templatesByGroup[template.Group] = (groups = new SortedDictionary<string, TemplateMenuItem>());
 
             // A template with the same name in the group is overwritten.
             groups[template.Name] = template;
@@ -227,7 +228,7 @@ namespace 너
                     {
                         // Rename is done as a remove plus add under the new name, keeping group
                         // and settings.
-                        this.ReplaceTemplate(template.Name, new 너넊(renamable.Name, template.Group, template.Settings));
+                        this.ReplaceTemplate(template.Name, new TemplateMenuItem(renamable.Name, template.Group, template.Settings));
                     }))
             });
         }
@@ -281,8 +282,8 @@ namespace 너
                         .Add(L.낒냅(), this.MaxTemplatesCount)
                         .Add(L.낒낞(), excludedNames)
                         .Add(L.낒낮(), L.낭낿())
-                        .Add(L.낭낒(), new Action<string>(name => this.AddTemplate(new 너넊(name, group, chartSettings))))
-                        .Add(L.낭낭(), new Action<string>(name => this.RemoveTemplate(new 너넊(name, group, chartSettings))))
+                        .Add(L.낭낒(), new Action<string>(name => this.AddTemplate(new TemplateMenuItem(name, group, chartSettings))))
+                        .Add(L.낭낭(), new Action<string>(name => this.RemoveTemplate(new TemplateMenuItem(name, group, chartSettings))))
                 });
             }
             else
@@ -300,7 +301,7 @@ namespace 너
                         })
                         .Add(L.냵(), loc._(L.낒냙(), null, L.낒넅()))
                         .Add(L.냇(), loc._(L.냺(), null, L.낒넅()))
-                        .Add(L.낒냑(), new Action<IRenamable>(renamable => this.AddTemplate(new 너넊(renamable.Name, group, chartSettings))))
+                        .Add(L.낒냑(), new Action<IRenamable>(renamable => this.AddTemplate(new TemplateMenuItem(renamable.Name, group, chartSettings))))
                 });
             }
         }
@@ -321,7 +322,7 @@ namespace 너
         /// <summary>
         /// Has no effect if the replacement's group is not loaded.
         /// </summary>
-        protected void ReplaceTemplate(string template, 너넊 replacement)
+        protected void ReplaceTemplate(string template, TemplateMenuItem replacement)
         {
             if (!this.templatesByGroup.TryGetValue(replacement.Group, out var dictionary))
                 return;
@@ -347,18 +348,18 @@ namespace 너
         /// </summary>
         /// <param name="groupName">The group name.</param>
         /// <returns>An array of templates sorted by name.</returns>
-        protected 너넊[] GetTemplates(string groupName)
+        protected TemplateMenuItem[] GetTemplates(string groupName)
         {
             if (!this.templatesByGroup.TryGetValue(groupName, out var dictionary))
             {
-                return Array.Empty<너넊>();
+                return Array.Empty<TemplateMenuItem>();
             }
 
             // Zero or one entry needs no sorting.
             if (dictionary.Count <= 1)
                 return dictionary.Values.ToArray();
 
-            List<너넊> templates = dictionary.Values.ToList();
+            List<TemplateMenuItem> templates = dictionary.Values.ToList();
             DotNetNaturalSortComparer dotNetNaturalSortComparer =
                 new DotNetNaturalSortComparer(StringComparison.InvariantCultureIgnoreCase);
             // Natural, case-insensitive order, so "T2" comes before "T10".

@@ -14,7 +14,7 @@ namespace Plugins.GroupTabItems;
 /// </summary>
 internal class TemplateMenuItem : IChartObjectTemplate
 {
-    public string Name { get; private set; }
+    public string Name { get; set; }
     public string Group { get; private set; }
     public IList<SettingItem> Settings { get; private set; }
 
