@@ -35,37 +35,11 @@ internal sealed class TemplateRenderer : InfoWindowTemplateRenderer
     }
 }
 
-/// <summary>A panel attached to the cursor: it stands beside the mouse, inside the window, and keeps its docking.</summary>
+/// <summary>A panel attached to the cursor: beside the mouse, inside the window (the cluster chart's
+/// ClusterInfoWindowManager places it; h/chartinfo: it stood here as a written calculator before).</summary>
 internal sealed class ShortTemplate : InfoWindowTemplateRenderer
 {
-    public ShortTemplate(ChartWindow window) : base(new CursorPositionCalculator(window))
+    public ShortTemplate(ChartWindow window) : base(new Cluster.ClusterInfoWindowManager(window))
     {
-    }
-
-    private sealed class CursorPositionCalculator : 난.난냼
-    {
-        private const int CursorDistance = 15;
-        private readonly ChartWindow window;
-
-        public CursorPositionCalculator(ChartWindow window) => this.window = window;
-
-        public Point LastMouseMove { get; set; }
-        public Point CurrentMousePosition { get; set; }
-        public bool IsMouseIn { get; set; }
-        public bool IsMouseLeaveChart { get; set; } = true;
-
-        public InfoWindowDockingType 낿(ref Rectangle bounds, InfoWindowDockingType docked, Rectangle designRect, Rectangle contentRect)
-        {
-            var client = this.window?.ClientRectangle ?? Rectangle.Empty;
-            int x = this.CurrentMousePosition.X + CursorDistance, y = this.CurrentMousePosition.Y + CursorDistance;
-            // On the left of (above) the cursor where the panel would leave the window on the right (bottom).
-            if (x + bounds.Width > client.Right)
-                x = this.CurrentMousePosition.X - CursorDistance - bounds.Width;
-            if (y + bounds.Height > client.Bottom)
-                y = this.CurrentMousePosition.Y - CursorDistance - bounds.Height;
-            bounds.Location = new Point(Math.Max(client.Left, x), Math.Max(client.Top, y));
-            this.LastMouseMove = this.CurrentMousePosition;
-            return docked;
-        }
     }
 }
