@@ -117,7 +117,7 @@ namespace 난
     /// The chart's plates and buttons: a rectangle with rounded corners, filled (with a brush, or a vertical gradient
     /// between two colours), outlined and with its text centred in it.
     /// </summary>
-    internal static class 난낸
+    internal static partial class 난낸
     {
         public static void 낿(Graphics gr, Rectangle rect, int radius, string text, Brush back, Color textColor, Pen border = null,
             bool rounding = true, StringFormat stringFormat = null, Font font = null, bool rectContainsAdjustment = false,

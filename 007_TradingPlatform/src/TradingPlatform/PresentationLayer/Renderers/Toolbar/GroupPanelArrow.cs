@@ -58,7 +58,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
             base.Draw(gr);
             if (!Visible)
                 return;
-            ToolBarRenderer.DrawButton3D(gr, ClientRectangle, 3, string.Empty, bgBrush, Color.Empty, borderPen, false, TradingPlatform.PresentationLayer.Renderers.Chart.Utils.StringFormatCenterCenter, null, false, false, 2);
+            DrawingHelpers.GraphicsDrawingExtensions.DrawRoundedRectangle(gr, ClientRectangle, 3, string.Empty, bgBrush, Color.Empty, borderPen, false, TradingPlatform.PresentationLayer.Renderers.Chart.Utils.StringFormatCenterCenter, null, false, false, 2);
             gr.DrawImage(imgArrowLeft, new Rectangle(ClientRectangle.X + 4, ClientRectangle.Y + 3, ClientRectangle.Width - 8, ClientRectangle.Height - 5));
         }
 

@@ -1,0 +1,8 @@
+namespace TradingPlatform.BusinessLayer;
+
+/// <summary>How much a plate's background is dimmed (h/chartinfo: the trade markers' labels are drawn Dim25, their back
+/// at three quarters of its opacity).</summary>
+public enum TransparencyType
+{
+    Dim25
+}
