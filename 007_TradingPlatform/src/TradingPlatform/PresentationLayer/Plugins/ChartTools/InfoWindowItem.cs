@@ -52,7 +52,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTools
 		/// Any failure or null from GetValue is shown as the fallback text, so one bad item can't
 		/// break drawing the window.
 		/// </summary>
-		internal void Update(너.너낳 data)
+		internal void Update(너.MeasureData data)
 		{
 			string value = null;
 			try
@@ -69,7 +69,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTools
 			}
 		}
 
-		protected abstract string GetValue(너.너낳 data);
+		protected abstract string GetValue(너.MeasureData data);
 
 		internal SizeF GetLabelBounds(Graphics render)
 		{
