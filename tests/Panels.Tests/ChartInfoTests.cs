@@ -178,6 +178,23 @@ public class ChartInfoTests
         Assert.False(Field<bool>(early, "isDrawn"));
     });
 
+    // The chart ruler's rows are the info window items of Plugins/ChartTools: a row takes its value from the measured span
+    // (the price delta, in the symbol's format); a row that cannot measure shows the fallback text.
+    [Fact]
+    public void A_ruler_row_shows_the_measured_price_delta() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, _) = LoadedChartItems("CHI5");
+        var row = New("냣.PriceDeltaDistance", New("냣.냣냶"));
+        var data = New("너.MeasureData");
+        Set(data, "Symbol", chart.Instrument);
+        Set(data, "PriceDelta", 1.25);
+
+        Call(row, "Update", data);
+        Assert.Equal(chart.Instrument.FormatPrice(1.25).Length, Get<int>(row, "ValueLength"));
+        Call(row, "Update", New("너.MeasureData"));
+        Assert.Equal(((string)Plugins.GetType("g.qf", true)!.GetMethod("낒낤")!.Invoke(null, null)!).Length, Get<int>(row, "ValueLength"));
+    });
+
     /// <summary>The host's template store (037's SettingsManager keeps them in files): templates by type, group and name.</summary>
     public class TemplateStore : DispatchProxy
     {
