@@ -18,7 +18,7 @@ namespace KuCoinVendor.Hub
     /// market orders (POST /api/v1/orders) and cancelling them (DELETE /api/v1/orders/{id}). With the futures switch
     /// on it also shows the futures market data; the futures account and its trading are not in the build.
     /// </summary>
-    internal class PrivateApiClientAdapter : PublicApiClientAdapter
+    internal partial class PrivateApiClientAdapter : PublicApiClientAdapter
     {
         private readonly KuCoinPrivateSpotClientSettings spot;
         private readonly KuCoinRestClient privateRest;
@@ -58,7 +58,8 @@ namespace KuCoinVendor.Hub
             foreach (var order in page?.Items ?? [])
                 this.openOrders[order.Id] = this.CreateOpenOrder(order);
 
-            return result;
+            error = this.ConnectPrivateFeed(token);
+            return string.IsNullOrEmpty(error) ? result : ConnectionResult.CreateFail(error);
         }
 
         public override IList<MessageAccount> GetAccounts(CancellationToken token)

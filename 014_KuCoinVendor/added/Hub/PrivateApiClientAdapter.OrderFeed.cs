@@ -1,0 +1,113 @@
+namespace KuCoinVendor.Hub
+{
+    using System;
+    using System.Threading;
+    using global::KuCoinVendor.Api;
+    using global::KuCoinVendor.Api.Models;
+    using ConnectionInfo = global::KuCoinVendor.Api.Models.ConnectionInfo;
+    using Newtonsoft.Json.Linq;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Integration;
+    using ChangeType = global::KuCoinVendor.Api.Common.OrderChangeType;
+    using KuCoinOrderSide = global::KuCoinVendor.Api.Common.OrderSide;
+    using KuCoinOrderType = global::KuCoinVendor.Api.Common.OrderType;
+
+    /// <summary>
+    /// The private spot order feed: a signed bullet-private token opens the account's own WebSocket connection, the
+    /// spot order topic (Common/IVendorAPI.cs Endpoints.TradeOrders) is subscribed as a private channel, and each
+    /// "orderChange" message (the part's FilledOrder) becomes the core's messages: open/update → MessageOpenOrder,
+    /// match → MessageTrade and the order's filled quantity, filled/canceled → the order's last state (the core takes
+    /// it off the book). So a fill or a cancel done at the exchange reaches the core.
+    /// </summary>
+    internal partial class PrivateApiClientAdapter
+    {
+        /// <summary>The part's Common/IVendorAPI.cs Endpoints.TradeOrders (that file is left out of the build).</summary>
+        internal const string SpotTradeOrdersTopic = "/spotMarket/tradeOrders";
+
+        private KuCoinStream privateStream;
+
+        private string ConnectPrivateFeed(CancellationToken token)
+        {
+            var info = this.privateRest.Post<ConnectionInfo>("/api/v1/bullet-private", null, token, out var error);
+            if (!string.IsNullOrEmpty(error))
+                return error;
+            try
+            {
+                this.privateStream = new KuCoinStream(this.OnPrivateMessage);
+                this.privateStream.Connect(info, token);
+                this.privateStream.Subscribe(SpotTradeOrdersTopic, true);
+            }
+            catch (Exception ex)
+            {
+                return ex.Message;
+            }
+
+            return null;
+        }
+
+        public override void Disconnect()
+        {
+            this.privateStream?.Dispose();
+            this.privateStream = null;
+            base.Disconnect();
+        }
+
+        private void OnPrivateMessage(JObject message)
+        {
+            if ((string)message["topic"] != SpotTradeOrdersTopic || (string)message["subject"] != EventSubjects.OrderChange)
+                return;
+            var change = message["data"]?.ToObject<FilledOrder>();
+            if (change?.OrderId == null)
+                return;
+
+            var time = change.Time == default ? DateTime.UtcNow : change.Time;
+            var order = this.openOrders.TryGetValue(change.OrderId, out var known) ? new MessageOpenOrder(known) : new MessageOpenOrder(change.Symbol)
+            {
+                OrderId = change.OrderId,
+                AccountId = this.AccountId,
+                Side = change.Side == KuCoinOrderSide.Sell ? Side.Sell : Side.Buy,
+                OrderTypeId = change.OrderType == KuCoinOrderType.Market ? OrderType.Market : OrderType.Limit,
+                Price = change.Price ?? double.NaN,
+                TotalQuantity = change.Size ?? 0,
+                TimeInForce = TimeInForce.GTC,
+                Status = OrderStatus.Opened
+            };
+            if (change.Size.HasValue)
+                order.TotalQuantity = change.Size.Value;
+            if (change.FilledSize.HasValue)
+                order.FilledQuantity = change.FilledSize.Value;
+            order.LastUpdateTime = time;
+
+            if (change.Type == ChangeType.Match)
+            {
+                this.PushMessage(new MessageTrade
+                {
+                    TradeId = change.TradeId,
+                    OrderId = change.OrderId,
+                    AccountId = this.AccountId,
+                    SymbolId = order.SymbolId,
+                    Side = order.Side,
+                    OrderTypeId = order.OrderTypeId,
+                    Price = change.MatchPrice ?? double.NaN,
+                    Quantity = change.MatchSize ?? 0,
+                    DateTime = time
+                });
+            }
+
+            switch (change.Type)
+            {
+                case ChangeType.Filled:
+                case ChangeType.Canceled:
+                    order.Status = change.Type == ChangeType.Filled ? OrderStatus.Filled : OrderStatus.Cancelled;
+                    this.openOrders.TryRemove(change.OrderId, out _);
+                    break;
+                default:
+                    order.Status = order.FilledQuantity > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
+                    this.openOrders[change.OrderId] = order;
+                    break;
+            }
+
+            this.PushMessage(order);
+        }
+    }
+}
