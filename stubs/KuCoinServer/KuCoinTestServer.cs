@@ -1,6 +1,8 @@
 // Stands in for the KuCoin spot and futures exchanges: the REST endpoints the 014 vendor calls (symbols, futures
 // contracts and klines, timestamp, klines, trade histories, bullet-public/private tokens, accounts, orders) and the WebSocket feed (welcome, ping/pong, topic
-// subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Private requests are checked like the exchange does:
+// subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Each token has its own endpoint; only a connection
+// opened with a bullet-private token may subscribe the private topics, where the account's order changes are
+// pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange). Private requests are checked like the exchange does:
 // KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
 // signed with the secret (key version 2).
 using System.Collections.Concurrent;
@@ -22,7 +24,12 @@ public sealed class KuCoinTestServer : LocalServer
     public sealed record OrderRow(string Id, string Symbol, string Side, string Type, double Price, double Size, long CreatedAt)
     {
         public bool Active { get; set; } = true;
+        public double Filled { get; set; }
     }
+
+    private static readonly string[] PrivateTopics = { "/spotMarket/tradeOrders", "/account/balance", "/contractMarket/tradeOrders", "/contract/position", "/contractAccount/wallet" };
+    private const string PRIVATE = "private";
+    private readonly ConcurrentDictionary<string, bool> tokens = new();
 
     private readonly string apiKey, secret, passphrase;
     private readonly List<SymbolRow> symbols = new();
@@ -99,14 +106,19 @@ public sealed class KuCoinTestServer : LocalServer
         return ok;
     }
 
-    private JsonObject Bullet() => new()
+    private JsonObject Bullet(bool isPrivate)
     {
-        ["token"] = "t" + Interlocked.Increment(ref nextId),
-        ["instanceServers"] = new JsonArray(new JsonObject
+        var token = "t" + Interlocked.Increment(ref nextId);
+        tokens[token] = isPrivate;
+        return new()
         {
-            ["endpoint"] = WsUrl("/endpoint"), ["protocol"] = "websocket", ["encrypt"] = false, ["pingInterval"] = 18000, ["pingTimeout"] = 10000
-        })
-    };
+            ["token"] = token,
+            ["instanceServers"] = new JsonArray(new JsonObject
+            {
+                ["endpoint"] = WsUrl("/endpoint/" + token), ["protocol"] = "websocket", ["encrypt"] = false, ["pingInterval"] = 18000, ["pingTimeout"] = 10000
+            })
+        };
+    }
 
     protected override HttpResponseData OnHttp(HttpRequestData r)
     {
@@ -143,9 +155,9 @@ public sealed class KuCoinTestServer : LocalServer
                         .ToArray()));
             }
             case ("POST", "/api/v1/bullet-public"):
-                return Ok(Bullet());
+                return Ok(Bullet(false));
             case ("POST", "/api/v1/bullet-private"):
-                return Authorized(r) ? Ok(Bullet()) : Fail(401, "400005", "Invalid KC-API-SIGN");
+                return Authorized(r) ? Ok(Bullet(true)) : Fail(401, "400005", "Invalid KC-API-SIGN");
             case ("GET", "/api/v1/market/candles"):
             {
                 long start = long.Parse(q.GetValueOrDefault("startAt", "0")), end = long.Parse(q.GetValueOrDefault("endAt", "0"));
@@ -192,6 +204,7 @@ public sealed class KuCoinTestServer : LocalServer
             var order = new OrderRow("o" + Interlocked.Increment(ref nextId), symbol, (string)body["side"], type, price,
                 double.Parse((string)body["size"], CultureInfo.InvariantCulture), DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
             orders[order.Id] = order;
+            PushOrderChange(order, "open", "open");
             return Ok(new JsonObject { ["orderId"] = order.Id });
         }
 
@@ -201,6 +214,7 @@ public sealed class KuCoinTestServer : LocalServer
             if (!orders.TryGetValue(id, out var order) || !order.Active)
                 return Fail(400, "400100", "order_not_exist_or_not_allow_to_cancel");
             order.Active = false;
+            PushOrderChange(order, "canceled", "done");
             return Ok(new JsonObject { ["cancelledOrderIds"] = new JsonArray(id) });
         }
 
@@ -213,8 +227,62 @@ public sealed class KuCoinTestServer : LocalServer
         ["size"] = Num(o.Size), ["dealSize"] = "0", ["isActive"] = o.Active, ["createdAt"] = o.CreatedAt
     };
 
+    /// <summary>The exchange matches an active order (wholly or in part) at a price: the account's private feed gets the match, and "filled" when nothing remains.</summary>
+    public void Fill(string orderId, double price, double size)
+    {
+        var order = orders[orderId];
+        if (!order.Active)
+            throw new InvalidOperationException("order is not active");
+        size = Math.Min(size, order.Size - order.Filled);
+        order.Filled += size;
+        order.Active = order.Filled < order.Size;
+        PushOrderChange(order, "match", "match", new JsonObject
+        {
+            ["matchPrice"] = Num(price), ["matchSize"] = Num(size), ["tradeId"] = "tr" + Interlocked.Increment(ref nextId), ["liquidity"] = "maker"
+        });
+        if (!order.Active)
+            PushOrderChange(order, "filled", "done");
+    }
+
+    /// <summary>The exchange cancels an active order itself (e.g. self-trade prevention or expiry).</summary>
+    public void CancelAtExchange(string orderId)
+    {
+        var order = orders[orderId];
+        if (!order.Active)
+            throw new InvalidOperationException("order is not active");
+        order.Active = false;
+        PushOrderChange(order, "canceled", "done");
+    }
+
+    private void PushOrderChange(OrderRow o, string type, string status, JsonObject extra = null)
+    {
+        var data = new JsonObject
+        {
+            ["symbol"] = o.Symbol, ["orderType"] = o.Type, ["side"] = o.Side, ["orderId"] = o.Id, ["type"] = type, ["status"] = status,
+            ["orderTime"] = o.CreatedAt, ["size"] = Num(o.Size), ["filledSize"] = Num(o.Filled), ["remainSize"] = Num(o.Active ? o.Size - o.Filled : 0),
+            ["ts"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() * 1_000_000
+        };
+        if (!double.IsNaN(o.Price))
+            data["price"] = Num(o.Price);
+        foreach (var (key, value) in extra ?? new JsonObject())
+            data[key] = value?.DeepClone();
+        var text = new JsonObject { ["type"] = "message", ["topic"] = "/spotMarket/tradeOrders", ["subject"] = "orderChange", ["channelType"] = PRIVATE, ["data"] = data }.ToJsonString();
+        foreach (var (session, topics) in subscriptions)
+            if (session.IsOpen && session.State.ContainsKey(PRIVATE) && topics.ContainsKey("/spotMarket/tradeOrders"))
+                session.Send(text);
+    }
+
     protected override void OnConnected(WebSocketSession session)
     {
+        // The token is the last segment of the endpoint the bullet gave; an unknown token is refused.
+        if (!tokens.TryGetValue(session.Path[(session.Path.LastIndexOf('/') + 1)..], out var isPrivate))
+        {
+            session.Drop();
+            return;
+        }
+
+        if (isPrivate)
+            session.State[PRIVATE] = true;
         subscriptions[session] = new ConcurrentDictionary<string, byte>();
         session.Send(new JsonObject { ["id"] = "w" + Interlocked.Increment(ref nextId), ["type"] = "welcome" }.ToJsonString());
     }
@@ -228,6 +296,9 @@ public sealed class KuCoinTestServer : LocalServer
         {
             case "ping":
                 session.Send(new JsonObject { ["id"] = id, ["type"] = "pong" }.ToJsonString());
+                break;
+            case "subscribe" when PrivateTopics.Contains(((string)m["topic"]).Split(':')[0]) && !session.State.ContainsKey(PRIVATE):
+                session.Send(new JsonObject { ["id"] = id, ["type"] = "error", ["code"] = 401, ["data"] = "token is not private" }.ToJsonString());
                 break;
             case "subscribe":
                 topics[(string)m["topic"]] = 0;

@@ -1,0 +1,59 @@
+using TradingPlatform.BusinessLayer;
+
+namespace KuCoinVendor.Tests;
+
+/// <summary>The private order feed (bullet-private token, order-change topic) behind the guard.</summary>
+[Collection(KuCoinCollection.Name)]
+public sealed class PrivateOrderFeedTests
+{
+    private readonly KuCoinFixture fixture;
+
+    public PrivateOrderFeedTests(KuCoinFixture fixture) => this.fixture = fixture;
+
+    private Order Place(double quantity)
+    {
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Private.BusinessObjects.GetSymbol("ETH-USDT"), Account = fixture.Private.BusinessObjects.Accounts.Single(),
+            Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 2100, Quantity = quantity, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) != null, "the order");
+        return Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id);
+    }
+
+    [Fact]
+    public void FillsAndAnExchangeCancelReachTheCore()
+    {
+        var trades = new List<Trade>();
+        var removed = new List<Order>();
+        Action<Trade> onTrade = t => { lock (trades) trades.Add(t); };
+        Action<Order> onRemoved = o => { lock (removed) removed.Add(o); };
+        Core.Instance.TradeAdded += onTrade;
+        Core.Instance.OrderRemoved += onRemoved;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.IsSubscribed("/spotMarket/tradeOrders"), "the private order topic");
+            var order = Place(2);
+            fixture.Server.Fill(order.Id, 2100.5, 0.5);
+            fixture.WaitFor(() => order.FilledQuantity == 0.5 && trades.Any(t => t.OrderId == order.Id), "the partial fill");
+            var trade = trades.Single(t => t.OrderId == order.Id);
+            Assert.Equal((2100.5, 0.5, Side.Sell, "ETH-USDT"), (trade.Price, trade.Quantity, trade.Side, trade.Symbol?.Id));
+            Assert.Equal(OrderStatus.PartiallyFilled, order.Status);
+
+            fixture.Server.CancelAtExchange(order.Id);
+            fixture.WaitFor(() => removed.Contains(order), "the cancel");
+            Assert.Equal(OrderStatus.Cancelled, order.Status);
+
+            var whole = Place(1);
+            fixture.Server.Fill(whole.Id, 2100, 1);
+            fixture.WaitFor(() => removed.Contains(whole), "the fill");
+            Assert.Equal((OrderStatus.Filled, 1d), (whole.Status, whole.FilledQuantity));
+        }
+        finally
+        {
+            Core.Instance.TradeAdded -= onTrade;
+            Core.Instance.OrderRemoved -= onRemoved;
+        }
+    }
+}
