@@ -26,6 +26,9 @@ namespace KuCoinVendor.Hub
 
         private KuCoinStream privateStream;
 
+        /// <summary>Orders the feed saw filled or cancelled (a market order's may come before the placing answer).</summary>
+        private readonly System.Collections.Concurrent.ConcurrentDictionary<string, byte> finishedOrders = new();
+
         private string ConnectPrivateFeed(CancellationToken token)
         {
             var info = this.privateRest.Post<ConnectionInfo>("/api/v1/bullet-private", null, token, out var error);
@@ -49,13 +52,19 @@ namespace KuCoinVendor.Hub
         {
             this.privateStream?.Dispose();
             this.privateStream = null;
+            this.futuresStream?.Dispose();
+            this.futuresStream = null;
             base.Disconnect();
         }
 
         private void OnPrivateMessage(JObject message)
         {
-            if ((string)message["topic"] != SpotTradeOrdersTopic || (string)message["subject"] != EventSubjects.OrderChange)
+            if ((string)message["topic"] is not (SpotTradeOrdersTopic or PrivateTopics.TradeOrders) || (string)message["subject"] != EventSubjects.OrderChange)
+            {
+                this.OnFuturesMessage(message);
                 return;
+            }
+
             var change = message["data"]?.ToObject<FilledOrder>();
             if (change?.OrderId == null)
                 return;
@@ -99,6 +108,7 @@ namespace KuCoinVendor.Hub
                 case ChangeType.Filled:
                 case ChangeType.Canceled:
                     order.Status = change.Type == ChangeType.Filled ? OrderStatus.Filled : OrderStatus.Cancelled;
+                    this.finishedOrders[change.OrderId] = 0;
                     this.openOrders.TryRemove(change.OrderId, out _);
                     break;
                 default:

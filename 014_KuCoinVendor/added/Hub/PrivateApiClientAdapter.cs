@@ -33,14 +33,17 @@ namespace KuCoinVendor.Hub
             this.spot = settings.OfType<KuCoinPrivateSpotClientSettings>().FirstOrDefault();
             if (this.spot != null)
                 this.privateRest = new KuCoinRestClient(this.spot.Environment, this.spot.Credentials);
+            this.InitFutures(settings);
         }
 
-        private string AccountId => this.spot.Asset.Id;
+        private KuCoinAsset Asset => this.spot?.Asset ?? this.derivative?.Asset;
+
+        private string AccountId => this.Asset.Id;
 
         public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
         {
             if (this.privateRest == null)
-                return base.Connect(connectRequestParameters);
+                return this.ConnectFutures(base.Connect(connectRequestParameters), connectRequestParameters.CancellationToken);
 
             var token = connectRequestParameters.CancellationToken;
             var loaded = this.privateRest.Get<Account[]>("/api/v1/accounts", token, out var error);
@@ -59,11 +62,11 @@ namespace KuCoinVendor.Hub
                 this.openOrders[order.Id] = this.CreateOpenOrder(order);
 
             error = this.ConnectPrivateFeed(token);
-            return string.IsNullOrEmpty(error) ? result : ConnectionResult.CreateFail(error);
+            return string.IsNullOrEmpty(error) ? this.ConnectFutures(result, token) : ConnectionResult.CreateFail(error);
         }
 
         public override IList<MessageAccount> GetAccounts(CancellationToken token)
-            => this.spot == null ? new List<MessageAccount>() : new List<MessageAccount> { new() { AccountId = this.AccountId, AccountName = this.spot.Asset.Name, AssetId = this.AccountId } };
+            => this.Asset == null ? new List<MessageAccount>() : new List<MessageAccount> { new() { AccountId = this.AccountId, AccountName = this.Asset.Name, AssetId = this.AccountId } };
 
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
             => this.accounts.Where(a => a.Type == AccountType.Trade || (this.spot.Margin && a.Type == AccountType.Margin))
@@ -99,7 +102,9 @@ namespace KuCoinVendor.Hub
 
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
         {
-            if (this.privateRest == null || this.Contracts.ContainsKey(parameters.SymbolId))
+            if (this.Contracts.ContainsKey(parameters.SymbolId))
+                return this.PlaceFuturesOrder(parameters);
+            if (this.privateRest == null)
                 return TradingOperationResult.CreateError(parameters.RequestId, Strings.WrongTradingDataTypeCombination);
             bool market = parameters.OrderTypeId == OrderType.Market;
             var body = new Dictionary<string, string>
@@ -117,7 +122,10 @@ namespace KuCoinVendor.Hub
             if (!string.IsNullOrEmpty(error))
                 return TradingOperationResult.CreateError(parameters.RequestId, error);
 
-            var open = this.CreateOpenOrder(new SpotOrderInfo
+            if (this.finishedOrders.ContainsKey(placed.OrderId))
+                return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
+            // The feed's "open" may have come first; it is not overwritten.
+            var open = this.openOrders.GetOrAdd(placed.OrderId, _ => this.CreateOpenOrder(new SpotOrderInfo
             {
                 Id = placed.OrderId,
                 Symbol = parameters.SymbolId,
@@ -126,14 +134,15 @@ namespace KuCoinVendor.Hub
                 Price = market ? double.NaN : parameters.Price,
                 Size = parameters.Quantity,
                 CreatedAt = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
-            });
-            this.openOrders[placed.OrderId] = open;
+            }));
             this.PushMessage(open);
             return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
         }
 
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
         {
+            if (this.openOrders.TryGetValue(parameters.OrderId, out var known) && this.Contracts.ContainsKey(known.SymbolId))
+                return this.CancelFuturesOrder(parameters);
             if (this.privateRest == null)
                 return TradingOperationResult.CreateError(parameters.RequestId, Strings.WrongTradingDataTypeCombination);
             var cancelled = this.privateRest.Delete<CancelledOrders>("/api/v1/orders/" + parameters.OrderId, parameters.CancellationToken, out var error);

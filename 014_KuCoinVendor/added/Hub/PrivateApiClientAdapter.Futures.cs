@@ -1,0 +1,180 @@
+namespace KuCoinVendor.Hub
+{
+    using System;
+    using System.Collections.Concurrent;
+    using System.Collections.Generic;
+    using System.Globalization;
+    using System.Linq;
+    using System.Threading;
+    using global::KuCoinVendor.Api;
+    using ConnectionInfo = global::KuCoinVendor.Api.Models.ConnectionInfo;
+    using Newtonsoft.Json.Linq;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Integration;
+    using PositionData = global::냬.PositionData;
+    using PositionChangeEvent = global::납.PositionChangeEvent;
+
+    /// <summary>
+    /// Futures trading of a keyed connection with the futures switch on (KuCoinDerivativeClientSettings): signed
+    /// requests to the futures environment place (POST /api/v1/orders, size in contracts, leverage) and cancel
+    /// (DELETE /api/v1/orders/{id}) orders and list the working orders and the positions (the part's PositionData);
+    /// the futures private feed (its own bullet-private token) carries the order changes of PrivateTopics.TradeOrders
+    /// (handled as the spot ones) and the position changes of PrivateTopics.Position (PositionChangeEvent): one with
+    /// a quantity replaces the position, one without (a mark-price change) updates its PnL figures.
+    /// </summary>
+    internal partial class PrivateApiClientAdapter
+    {
+        private KuCoinDerivativeClientSettings derivative;
+        private KuCoinRestClient futuresRest;
+        private KuCoinStream futuresStream;
+        private readonly ConcurrentDictionary<string, PositionData> positions = new();
+
+        private void InitFutures(IClientSettings[] settings)
+        {
+            this.derivative = settings.OfType<KuCoinDerivativeClientSettings>().FirstOrDefault();
+            if (this.derivative != null)
+                this.futuresRest = new KuCoinRestClient(this.derivative.Environment, this.derivative.Credentials);
+        }
+
+        private ConnectionResult ConnectFutures(ConnectionResult result, CancellationToken token)
+        {
+            if (this.futuresRest == null || result.State != ConnectionState.Connected)
+                return result;
+
+            var loaded = this.futuresRest.Get<PositionData[]>("/api/v1/positions", token, out var error);
+            if (!string.IsNullOrEmpty(error))
+                return ConnectionResult.CreateFail(error);
+            foreach (var p in (loaded ?? []).Where(p => p.IsOpen))
+                this.positions[p.PositionId] = p;
+
+            var page = this.futuresRest.Get<OrdersPage>("/api/v1/orders?status=active", token, out error);
+            if (!string.IsNullOrEmpty(error))
+                return ConnectionResult.CreateFail(error);
+            foreach (var order in page?.Items ?? [])
+                this.openOrders[order.Id] = this.CreateOpenOrder(order);
+
+            var info = this.futuresRest.Post<ConnectionInfo>("/api/v1/bullet-private", null, token, out error);
+            if (!string.IsNullOrEmpty(error))
+                return ConnectionResult.CreateFail(error);
+            try
+            {
+                this.futuresStream = new KuCoinStream(this.OnPrivateMessage);
+                this.futuresStream.Connect(info, token);
+                this.futuresStream.Subscribe(PrivateTopics.TradeOrders, true);
+                // The position topic takes the contracts, comma-separated, after its colon.
+                if (!this.Contracts.IsEmpty)
+                    this.futuresStream.Subscribe(PrivateTopics.Position + ":" + string.Join(",", this.Contracts.Keys), true);
+            }
+            catch (Exception ex)
+            {
+                return ConnectionResult.CreateFail(ex.Message);
+            }
+
+            return result;
+        }
+
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token)
+            => this.positions.Values.Select(this.CreatePosition).ToList();
+
+        private MessageOpenPosition CreatePosition(PositionData p) => new(p.Symbol)
+        {
+            PositionId = p.PositionId,
+            AccountId = this.AccountId,
+            Side = p.Side == 냬.냬냾.넊낮 ? Side.Buy : Side.Sell,
+            Quantity = Math.Abs(p.CurrentQty ?? 0),
+            OpenPrice = p.AvgEntryPrice ?? double.NaN,
+            OpenTime = p.OpenTime,
+            LiquidationPrice = p.LiquidationPrice ?? double.NaN
+        };
+
+        private TradingOperationResult PlaceFuturesOrder(PlaceOrderRequestParameters parameters)
+        {
+            if (this.futuresRest == null)
+                return TradingOperationResult.CreateError(parameters.RequestId, Strings.WrongTradingDataTypeCombination);
+            bool market = parameters.OrderTypeId == OrderType.Market;
+            var body = new Dictionary<string, object>
+            {
+                ["clientOid"] = Guid.NewGuid().ToString("N"),
+                ["side"] = parameters.Side == Side.Sell ? "sell" : "buy",
+                ["symbol"] = parameters.SymbolId,
+                ["type"] = market ? "market" : "limit",
+                ["leverage"] = "1",
+                ["size"] = (long)Math.Round(parameters.Quantity)
+            };
+            if (!market)
+                body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
+
+            var placed = this.futuresRest.Post<PlacedOrder>("/api/v1/orders", body, parameters.CancellationToken, out var error);
+            if (!string.IsNullOrEmpty(error))
+                return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+            if (this.finishedOrders.ContainsKey(placed.OrderId))
+                return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
+            // The feed's "open" may have come first; it is not overwritten.
+            var open = this.openOrders.GetOrAdd(placed.OrderId, _ => this.CreateOpenOrder(new SpotOrderInfo
+            {
+                Id = placed.OrderId,
+                Symbol = parameters.SymbolId,
+                Side = (string)body["side"],
+                Type = (string)body["type"],
+                Price = market ? double.NaN : parameters.Price,
+                Size = (long)body["size"],
+                CreatedAt = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+            }));
+            this.PushMessage(open);
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
+        }
+
+        private TradingOperationResult CancelFuturesOrder(CancelOrderRequestParameters parameters)
+        {
+            var cancelled = this.futuresRest.Delete<CancelledOrders>("/api/v1/orders/" + parameters.OrderId, parameters.CancellationToken, out var error);
+            if (!string.IsNullOrEmpty(error))
+                return TradingOperationResult.CreateError(parameters.RequestId, error);
+
+            foreach (var id in cancelled?.CancelledOrderIds ?? [])
+            {
+                this.openOrders.TryRemove(id, out _);
+                this.PushMessage(new MessageCloseOrder { OrderId = id });
+            }
+
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+        }
+
+        private void OnFuturesMessage(JObject message)
+        {
+            var topic = (string)message["topic"];
+            if (topic == null || !topic.StartsWith(PrivateTopics.Position + ":") || (string)message["subject"] != EventSubjects.PositionChange)
+                return;
+            var change = message["data"]?.ToObject<PositionChangeEvent>();
+            if (change == null)
+                return;
+            change.Symbol ??= topic[(PrivateTopics.Position.Length + 1)..];
+
+            PositionData position;
+            if (change.CurrentQty.HasValue)
+            {
+                // A change of the position itself (quantity, entry): the event is its new state.
+                position = change;
+            }
+            else if (this.positions.TryGetValue(change.PositionId, out position))
+            {
+                // A mark-price change: only the PnL figures move.
+                position.Update(change);
+            }
+            else
+            {
+                return;
+            }
+
+            if (position.IsOpen && position.CurrentQty is not (null or 0))
+            {
+                this.positions[position.PositionId] = position;
+                this.PushMessage(this.CreatePosition(position));
+            }
+            else if (this.positions.TryRemove(position.PositionId, out _))
+            {
+                this.PushMessage(new MessageClosePosition { PositionId = position.PositionId });
+            }
+        }
+    }
+}

@@ -1,0 +1,16 @@
+// The part's hidden-string accessor (a.ai.*): its table is not in the repository and is not decoded here. Each
+// accessor the compiled files call returns a marker made from its own name.
+internal static class a
+{
+    internal static class ai
+    {
+        /// <summary>The suffix PositionData.GetPositionId appends to a contract's symbol.</summary>
+        internal static string 냈() => "{냈}";
+
+        /// <summary>The change reason PositionChangeEvent.IsPositionChanged compares with.</summary>
+        internal static string 낒낙() => "{낒낙}";
+
+        /// <summary>The change reason PositionChangeEvent.IsMarkPriceChanged compares with.</summary>
+        internal static string 낒낗() => "{낒낗}";
+    }
+}
