@@ -2,7 +2,9 @@
 // contracts and klines, timestamp, klines, trade histories, bullet-public/private tokens, accounts, orders) and the WebSocket feed (welcome, ping/pong, topic
 // subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Each token has its own endpoint; only a connection
 // opened with a bullet-private token may subscribe the private topics, where the account's order changes are
-// pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange). Private requests are checked like the exchange does:
+// pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange),
+// and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
+// position.change on /contract/position:{symbol}). Private requests are checked like the exchange does:
 // KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
 // signed with the secret (key version 2).
 using System.Collections.Concurrent;
@@ -25,7 +27,14 @@ public sealed class KuCoinTestServer : LocalServer
     {
         public bool Active { get; set; } = true;
         public double Filled { get; set; }
+        public bool Futures { get; init; }
     }
+
+    /// <summary>A futures position: signed contracts and the average entry price.</summary>
+    public sealed record PositionRow(string Symbol, double Quantity, double EntryPrice, long OpenedAt);
+    private readonly ConcurrentDictionary<string, PositionRow> positions = new();
+
+    public PositionRow Position(string symbol) => positions.GetValueOrDefault(symbol);
 
     private static readonly string[] PrivateTopics = { "/spotMarket/tradeOrders", "/account/balance", "/contractMarket/tradeOrders", "/contract/position", "/contractAccount/wallet" };
     private const string PRIVATE = "private";
@@ -178,7 +187,7 @@ public sealed class KuCoinTestServer : LocalServer
                     }).ToArray()));
         }
 
-        if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders"))
+        if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders") && r.Path != "/api/v1/positions")
             return Fail(404, "404000", "Not found");
         if (!Authorized(r))
             return Fail(401, "400005", "Invalid KC-API-SIGN");
@@ -190,6 +199,9 @@ public sealed class KuCoinTestServer : LocalServer
                 ["balance"] = Num(a.Value.Balance), ["available"] = Num(a.Value.Balance - a.Value.Holds), ["holds"] = Num(a.Value.Holds)
             }).ToArray()));
 
+        if (r.Method == "GET" && r.Path == "/api/v1/positions")
+            return Ok(new JsonArray(positions.Values.Where(p => p.Quantity != 0).Select(p => (JsonNode)PositionJson(p)).ToArray()));
+
         if (r.Method == "GET" && r.Path == "/api/v1/orders")
             return Ok(new JsonObject { ["items"] = new JsonArray(orders.Values.Where(o => o.Active || q.GetValueOrDefault("status") != "active").Select(OrderJson).ToArray()) });
 
@@ -197,12 +209,18 @@ public sealed class KuCoinTestServer : LocalServer
         {
             var body = JsonNode.Parse(r.Body ?? "{}")!.AsObject();
             var symbol = (string)body["symbol"];
-            if (!symbols.Any(s => s.Symbol == symbol))
+            bool futures = contracts.Any(c => c.Symbol == symbol);
+            if (!futures && !symbols.Any(s => s.Symbol == symbol))
                 return Fail(400, "400100", "Unsupported trading pair");
+            if (futures && body["leverage"] == null)
+                return Fail(400, "100001", "leverage is required");
             var type = (string)body["type"] ?? "limit";
-            var price = type == "limit" ? double.Parse((string)body["price"], CultureInfo.InvariantCulture) : double.NaN;
+            var price = type == "limit" ? double.Parse(body["price"]!.ToString(), CultureInfo.InvariantCulture) : double.NaN;
+            var size = double.Parse(body["size"]!.ToString(), CultureInfo.InvariantCulture);
+            if (futures && size != Math.Floor(size))
+                return Fail(400, "100001", "size must be whole contracts");
             var order = new OrderRow("o" + Interlocked.Increment(ref nextId), symbol, (string)body["side"], type, price,
-                double.Parse((string)body["size"], CultureInfo.InvariantCulture), DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
+                size, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()) { Futures = futures };
             orders[order.Id] = order;
             PushOrderChange(order, "open", "open");
             return Ok(new JsonObject { ["orderId"] = order.Id });
@@ -242,6 +260,37 @@ public sealed class KuCoinTestServer : LocalServer
         });
         if (!order.Active)
             PushOrderChange(order, "filled", "done");
+        if (order.Futures)
+            MovePosition(order.Symbol, order.Side == "buy" ? size : -size, price);
+    }
+
+    private void MovePosition(string symbol, double signed, double price)
+    {
+        var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+        var old = positions.GetValueOrDefault(symbol) ?? new PositionRow(symbol, 0, 0, now);
+        var quantity = old.Quantity + signed;
+        // Adding to the position averages the entry; reducing keeps it; crossing zero starts at the fill price.
+        var entry = quantity == 0 ? 0 : Math.Sign(quantity) != Math.Sign(old.Quantity) ? price
+            : Math.Abs(quantity) > Math.Abs(old.Quantity) ? (old.Quantity * old.EntryPrice + signed * price) / quantity : old.EntryPrice;
+        var row = new PositionRow(symbol, quantity, entry, old.Quantity == 0 ? now : old.OpenedAt);
+        positions[symbol] = row;
+        var data = PositionJson(row);
+        data["changeReason"] = "positionChange";
+        PushPrivate("/contract/position:" + symbol, "position.change", data);
+    }
+
+    private static JsonObject PositionJson(PositionRow p) => new()
+    {
+        ["id"] = "p-" + p.Symbol, ["symbol"] = p.Symbol, ["currentQty"] = p.Quantity, ["avgEntryPrice"] = p.EntryPrice, ["isOpen"] = p.Quantity != 0,
+        ["openingTimestamp"] = p.OpenedAt, ["settleCurrency"] = "USDT", ["realLeverage"] = 1
+    };
+
+    private void PushPrivate(string topic, string subject, JsonObject data)
+    {
+        var text = new JsonObject { ["type"] = "message", ["topic"] = topic, ["subject"] = subject, ["channelType"] = PRIVATE, ["data"] = data }.ToJsonString();
+        foreach (var (session, topics) in subscriptions)
+            if (session.IsOpen && session.State.ContainsKey(PRIVATE) && topics.ContainsKey(topic))
+                session.Send(text);
     }
 
     /// <summary>The exchange cancels an active order itself (e.g. self-trade prevention or expiry).</summary>
@@ -266,10 +315,7 @@ public sealed class KuCoinTestServer : LocalServer
             data["price"] = Num(o.Price);
         foreach (var (key, value) in extra ?? new JsonObject())
             data[key] = value?.DeepClone();
-        var text = new JsonObject { ["type"] = "message", ["topic"] = "/spotMarket/tradeOrders", ["subject"] = "orderChange", ["channelType"] = PRIVATE, ["data"] = data }.ToJsonString();
-        foreach (var (session, topics) in subscriptions)
-            if (session.IsOpen && session.State.ContainsKey(PRIVATE) && topics.ContainsKey("/spotMarket/tradeOrders"))
-                session.Send(text);
+        PushPrivate(o.Futures ? "/contractMarket/tradeOrders" : "/spotMarket/tradeOrders", "orderChange", data);
     }
 
     protected override void OnConnected(WebSocketSession session)
@@ -287,6 +333,12 @@ public sealed class KuCoinTestServer : LocalServer
         session.Send(new JsonObject { ["id"] = "w" + Interlocked.Increment(ref nextId), ["type"] = "welcome" }.ToJsonString());
     }
 
+    private static IEnumerable<string> Split(string topic)
+    {
+        int colon = topic.IndexOf(':');
+        return colon < 0 ? new[] { topic } : topic[(colon + 1)..].Split(',').Select(s => topic[..(colon + 1)] + s);
+    }
+
     protected override void OnMessage(WebSocketSession session, string text)
     {
         var m = JsonNode.Parse(text)!.AsObject();
@@ -301,12 +353,15 @@ public sealed class KuCoinTestServer : LocalServer
                 session.Send(new JsonObject { ["id"] = id, ["type"] = "error", ["code"] = 401, ["data"] = "token is not private" }.ToJsonString());
                 break;
             case "subscribe":
-                topics[(string)m["topic"]] = 0;
+                // "prefix:a,b" subscribes the topic of each of a and b.
+                foreach (var topic in Split((string)m["topic"]))
+                    topics[topic] = 0;
                 if ((bool?)m["response"] == true)
                     session.Send(new JsonObject { ["id"] = id, ["type"] = "ack" }.ToJsonString());
                 break;
             case "unsubscribe":
-                topics.TryRemove((string)m["topic"], out _);
+                foreach (var topic in Split((string)m["topic"]))
+                    topics.TryRemove(topic, out _);
                 if ((bool?)m["response"] == true)
                     session.Send(new JsonObject { ["id"] = id, ["type"] = "ack" }.ToJsonString());
                 break;

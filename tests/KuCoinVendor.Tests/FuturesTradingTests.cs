@@ -1,0 +1,55 @@
+using TradingPlatform.BusinessLayer;
+
+namespace KuCoinVendor.Tests;
+
+/// <summary>Futures trading of a keyed connection with only the futures market on, behind the guard.</summary>
+[Collection(KuCoinCollection.Name)]
+public sealed class FuturesTradingTests
+{
+    private readonly KuCoinFixture fixture;
+
+    public FuturesTradingTests(KuCoinFixture fixture) => this.fixture = fixture;
+
+    [Fact]
+    public void PlacesCancelsAndFillsContracts_PositionFollowsTheFeed()
+    {
+        var connection = BehindGuardKuCoinVendor.CreateConnection(string.Empty, fixture.Server.HttpUrl, KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        var connected = connection.Connect();
+        Assert.True(connected.Success, connected.Message);
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol("XBTUSDTM");
+            var account = connection.BusinessObjects.Accounts.Single();
+            fixture.WaitFor(() => fixture.Server.IsSubscribed("/contractMarket/tradeOrders") && fixture.Server.IsSubscribed("/contract/position:XBTUSDTM"), "the futures private topics");
+            Order Place(Side side, double price)
+            {
+                var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+                {
+                    Symbol = symbol, Account = account, Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = 3, TimeInForce = TimeInForce.GTC
+                });
+                Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+                fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) != null, "the order");
+                return Core.Instance.GetOrderById(placed.OrderId, connection.Id);
+            }
+
+            var buy = Place(Side.Buy, 40000);
+            fixture.Server.Fill(buy.Id, 40000, 3);
+            fixture.WaitFor(() => connection.BusinessObjects.Positions.Any(), "the position");
+            var position = connection.BusinessObjects.Positions.Single();
+            Assert.Equal(("XBTUSDTM", Side.Buy, 3d, 40000d), (position.Symbol?.Id, position.Side, position.Quantity, position.OpenPrice));
+            Assert.Null(Core.Instance.GetOrderById(buy.Id, connection.Id));
+
+            var sell = Place(Side.Sell, 41000);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = sell }).Status);
+            Assert.False(fixture.Server.Orders.Single(o => o.Id == sell.Id).Active);
+
+            sell = Place(Side.Sell, 41000);
+            fixture.Server.Fill(sell.Id, 41000, 3);
+            fixture.WaitFor(() => !connection.BusinessObjects.Positions.Any(), "the position to close");
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+}
