@@ -16,7 +16,8 @@ namespace KuCoinVendor.Hub
     /// market data of PublicApiClientAdapter on the credentials' environment and adds the signed spot account:
     /// the wallet account, balances of the trade accounts (/api/v1/accounts), open orders, placing limit and
     /// market orders (POST /api/v1/orders) and cancelling them (DELETE /api/v1/orders/{id}). With the futures switch
-    /// on it also shows the futures market data; the futures account and its trading are not in the build.
+    /// on it also shows the futures market data and trades contracts (PrivateApiClientAdapter.Futures.cs); the
+    /// private feeds (PrivateApiClientAdapter.OrderFeed.cs) bring fills and exchange-side cancels.
     /// </summary>
     internal partial class PrivateApiClientAdapter : PublicApiClientAdapter
     {
