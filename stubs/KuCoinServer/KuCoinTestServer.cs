@@ -4,7 +4,7 @@
 // opened with a bullet-private token may subscribe the private topics, where the account's order changes are
 // pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange),
 // and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
-// position.change on /contract/position:{symbol}). Private requests are checked like the exchange does:
+// position.change on /contract/position:{symbol}); a changed account row is pushed on /account/balance. Private requests are checked like the exchange does:
 // KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
 // signed with the secret (key version 2).
 using System.Collections.Concurrent;
@@ -82,7 +82,16 @@ public sealed class KuCoinTestServer : LocalServer
         lock (trades) trades.Add(new TradeRow(symbol, time, price, size, side, Interlocked.Increment(ref nextId)));
     }
 
-    public void SetAccount(string currency, string type, double balance, double holds = 0) => accounts[(currency, type)] = (balance, holds);
+    /// <summary>Sets an account row (a deposit, transfer or trade at the exchange); connected private sessions get the balance change.</summary>
+    public void SetAccount(string currency, string type, double balance, double holds = 0)
+    {
+        accounts[(currency, type)] = (balance, holds);
+        PushPrivate("/account/balance", "account.balance", new JsonObject
+        {
+            ["currency"] = currency, ["total"] = Num(balance), ["available"] = Num(balance - holds), ["hold"] = Num(holds),
+            ["relationEvent"] = type + ".transfer", ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
+        });
+    }
 
     /// <summary>Topics some session subscribed to.</summary>
     public bool IsSubscribed(string topic) => subscriptions.Any(s => s.Key.IsOpen && s.Value.ContainsKey(topic));

@@ -57,3 +57,25 @@ public sealed class PrivateOrderFeedTests
         }
     }
 }
+
+[Collection(KuCoinCollection.Name)]
+public sealed class PrivateAccountTests
+{
+    private readonly KuCoinFixture fixture;
+
+    public PrivateAccountTests(KuCoinFixture fixture) => this.fixture = fixture;
+
+    /// <summary>The account was a plain one, so the core dropped every balance the vendor gave; now a crypto account.</summary>
+    [Fact]
+    public void BalancesReachTheCoresAccount_AndFollowTheBalanceTopic()
+    {
+        var account = Assert.IsType<CryptoAccount>(fixture.Private.BusinessObjects.Accounts.Single());
+        Assert.Equal(0.5, account.Balances.Single(b => b.AssetId == "BTC").TotalBalance);
+
+        fixture.WaitFor(() => fixture.Server.IsSubscribed("/account/balance"), "the balance topic");
+        fixture.Server.SetAccount("ETH", "trade", 2, 0.5);
+        fixture.WaitFor(() => account.Balances.Any(b => b.AssetId == "ETH"), "the ETH balance");
+        var eth = account.Balances.Single(b => b.AssetId == "ETH");
+        Assert.Equal((2d, 1.5, 0.5), (eth.TotalBalance, eth.AvailableBalance, eth.ReservedBalance));
+    }
+}

@@ -1,6 +1,7 @@
 namespace KuCoinVendor.Hub
 {
     using System;
+    using System.Linq;
     using System.Threading;
     using global::KuCoinVendor.Api;
     using global::KuCoinVendor.Api.Models;
@@ -24,6 +25,9 @@ namespace KuCoinVendor.Hub
         /// <summary>The part's Common/IVendorAPI.cs Endpoints.TradeOrders (that file is left out of the build).</summary>
         internal const string SpotTradeOrdersTopic = "/spotMarket/tradeOrders";
 
+        /// <summary>The part's Common/IVendorAPI.cs Endpoints.Balance: changes of the account's balances.</summary>
+        internal const string SpotBalanceTopic = "/account/balance";
+
         private KuCoinStream privateStream;
 
         /// <summary>Orders the feed saw filled or cancelled (a market order's may come before the placing answer).</summary>
@@ -39,6 +43,7 @@ namespace KuCoinVendor.Hub
                 this.privateStream = new KuCoinStream(this.OnPrivateMessage);
                 this.privateStream.Connect(info, token);
                 this.privateStream.Subscribe(SpotTradeOrdersTopic, true);
+                this.privateStream.Subscribe(SpotBalanceTopic, true);
             }
             catch (Exception ex)
             {
@@ -59,6 +64,12 @@ namespace KuCoinVendor.Hub
 
         private void OnPrivateMessage(JObject message)
         {
+            if ((string)message["topic"] == SpotBalanceTopic && message["data"] is JObject balance)
+            {
+                this.OnBalance(balance);
+                return;
+            }
+
             if ((string)message["topic"] is not (SpotTradeOrdersTopic or PrivateTopics.TradeOrders) || (string)message["subject"] != EventSubjects.OrderChange)
             {
                 this.OnFuturesMessage(message);
@@ -118,6 +129,26 @@ namespace KuCoinVendor.Hub
             }
 
             this.PushMessage(order);
+        }
+
+        /// <summary>
+        /// A balance change names its currency, the new total/available/hold and the event (its first part is the
+        /// account type: trade, main, margin); the account row is replaced and the asset's balance pushed again.
+        /// </summary>
+        private void OnBalance(JObject data)
+        {
+            var currency = (string)data["currency"];
+            var kind = ((string)data["relationEvent"])?.Split('.')[0];
+            if (currency == null || !Enum.TryParse<global::KuCoinVendor.API.SpotExchange.Models.AccountType>(kind, true, out var type))
+                return;
+            var row = new global::KuCoinVendor.API.SpotExchange.Models.Account
+            {
+                Currency = currency, Type = type, Balance = (double)data["total"], Available = (double)data["available"], Holds = (double)data["hold"]
+            };
+            this.accounts = this.accounts.Where(a => a.Currency != currency || a.Type != type).Append(row).ToArray();
+            foreach (var balances in this.GetCryptoAssetBalances(CancellationToken.None))
+                if (balances.AssetId == currency)
+                    this.PushMessage(balances);
         }
     }
 }

@@ -67,7 +67,7 @@ namespace KuCoinVendor.Hub
         }
 
         public override IList<MessageAccount> GetAccounts(CancellationToken token)
-            => this.Asset == null ? new List<MessageAccount>() : new List<MessageAccount> { new() { AccountId = this.AccountId, AccountName = this.Asset.Name, AssetId = this.AccountId } };
+            => this.Asset == null ? new List<MessageAccount>() : new List<MessageAccount> { new MessageCryptoAccount { AccountId = this.AccountId, AccountName = this.Asset.Name, AssetId = this.AccountId } };
 
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
             => this.accounts.Where(a => a.Type == AccountType.Trade || (this.spot.Margin && a.Type == AccountType.Margin))
