@@ -1,6 +1,10 @@
 // Stands in for the KuCoin spot and futures exchanges: the REST endpoints the 014 vendor calls (symbols, futures
 // contracts and klines, timestamp, klines, trade histories, bullet-public/private tokens, accounts, orders) and the WebSocket feed (welcome, ping/pong, topic
-// subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Private requests are checked like the exchange does:
+// subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Each token has its own endpoint; only a connection
+// opened with a bullet-private token may subscribe the private topics, where the account's order changes are
+// pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange),
+// and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
+// position.change on /contract/position:{symbol}); a changed account row is pushed on /account/balance. Private requests are checked like the exchange does:
 // KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
 // signed with the secret (key version 2).
 using System.Collections.Concurrent;
@@ -22,7 +26,19 @@ public sealed class KuCoinTestServer : LocalServer
     public sealed record OrderRow(string Id, string Symbol, string Side, string Type, double Price, double Size, long CreatedAt)
     {
         public bool Active { get; set; } = true;
+        public double Filled { get; set; }
+        public bool Futures { get; init; }
     }
+
+    /// <summary>A futures position: signed contracts and the average entry price.</summary>
+    public sealed record PositionRow(string Symbol, double Quantity, double EntryPrice, long OpenedAt);
+    private readonly ConcurrentDictionary<string, PositionRow> positions = new();
+
+    public PositionRow Position(string symbol) => positions.GetValueOrDefault(symbol);
+
+    private static readonly string[] PrivateTopics = { "/spotMarket/tradeOrders", "/account/balance", "/contractMarket/tradeOrders", "/contract/position", "/contractAccount/wallet" };
+    private const string PRIVATE = "private";
+    private readonly ConcurrentDictionary<string, bool> tokens = new();
 
     private readonly string apiKey, secret, passphrase;
     private readonly List<SymbolRow> symbols = new();
@@ -66,7 +82,16 @@ public sealed class KuCoinTestServer : LocalServer
         lock (trades) trades.Add(new TradeRow(symbol, time, price, size, side, Interlocked.Increment(ref nextId)));
     }
 
-    public void SetAccount(string currency, string type, double balance, double holds = 0) => accounts[(currency, type)] = (balance, holds);
+    /// <summary>Sets an account row (a deposit, transfer or trade at the exchange); connected private sessions get the balance change.</summary>
+    public void SetAccount(string currency, string type, double balance, double holds = 0)
+    {
+        accounts[(currency, type)] = (balance, holds);
+        PushPrivate("/account/balance", "account.balance", new JsonObject
+        {
+            ["currency"] = currency, ["total"] = Num(balance), ["available"] = Num(balance - holds), ["hold"] = Num(holds),
+            ["relationEvent"] = type + ".transfer", ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
+        });
+    }
 
     /// <summary>Topics some session subscribed to.</summary>
     public bool IsSubscribed(string topic) => subscriptions.Any(s => s.Key.IsOpen && s.Value.ContainsKey(topic));
@@ -99,14 +124,19 @@ public sealed class KuCoinTestServer : LocalServer
         return ok;
     }
 
-    private JsonObject Bullet() => new()
+    private JsonObject Bullet(bool isPrivate)
     {
-        ["token"] = "t" + Interlocked.Increment(ref nextId),
-        ["instanceServers"] = new JsonArray(new JsonObject
+        var token = "t" + Interlocked.Increment(ref nextId);
+        tokens[token] = isPrivate;
+        return new()
         {
-            ["endpoint"] = WsUrl("/endpoint"), ["protocol"] = "websocket", ["encrypt"] = false, ["pingInterval"] = 18000, ["pingTimeout"] = 10000
-        })
-    };
+            ["token"] = token,
+            ["instanceServers"] = new JsonArray(new JsonObject
+            {
+                ["endpoint"] = WsUrl("/endpoint/" + token), ["protocol"] = "websocket", ["encrypt"] = false, ["pingInterval"] = 18000, ["pingTimeout"] = 10000
+            })
+        };
+    }
 
     protected override HttpResponseData OnHttp(HttpRequestData r)
     {
@@ -143,9 +173,9 @@ public sealed class KuCoinTestServer : LocalServer
                         .ToArray()));
             }
             case ("POST", "/api/v1/bullet-public"):
-                return Ok(Bullet());
+                return Ok(Bullet(false));
             case ("POST", "/api/v1/bullet-private"):
-                return Authorized(r) ? Ok(Bullet()) : Fail(401, "400005", "Invalid KC-API-SIGN");
+                return Authorized(r) ? Ok(Bullet(true)) : Fail(401, "400005", "Invalid KC-API-SIGN");
             case ("GET", "/api/v1/market/candles"):
             {
                 long start = long.Parse(q.GetValueOrDefault("startAt", "0")), end = long.Parse(q.GetValueOrDefault("endAt", "0"));
@@ -166,7 +196,7 @@ public sealed class KuCoinTestServer : LocalServer
                     }).ToArray()));
         }
 
-        if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders"))
+        if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders") && r.Path != "/api/v1/positions")
             return Fail(404, "404000", "Not found");
         if (!Authorized(r))
             return Fail(401, "400005", "Invalid KC-API-SIGN");
@@ -178,6 +208,9 @@ public sealed class KuCoinTestServer : LocalServer
                 ["balance"] = Num(a.Value.Balance), ["available"] = Num(a.Value.Balance - a.Value.Holds), ["holds"] = Num(a.Value.Holds)
             }).ToArray()));
 
+        if (r.Method == "GET" && r.Path == "/api/v1/positions")
+            return Ok(new JsonArray(positions.Values.Where(p => p.Quantity != 0).Select(p => (JsonNode)PositionJson(p)).ToArray()));
+
         if (r.Method == "GET" && r.Path == "/api/v1/orders")
             return Ok(new JsonObject { ["items"] = new JsonArray(orders.Values.Where(o => o.Active || q.GetValueOrDefault("status") != "active").Select(OrderJson).ToArray()) });
 
@@ -185,13 +218,20 @@ public sealed class KuCoinTestServer : LocalServer
         {
             var body = JsonNode.Parse(r.Body ?? "{}")!.AsObject();
             var symbol = (string)body["symbol"];
-            if (!symbols.Any(s => s.Symbol == symbol))
+            bool futures = contracts.Any(c => c.Symbol == symbol);
+            if (!futures && !symbols.Any(s => s.Symbol == symbol))
                 return Fail(400, "400100", "Unsupported trading pair");
+            if (futures && body["leverage"] == null)
+                return Fail(400, "100001", "leverage is required");
             var type = (string)body["type"] ?? "limit";
-            var price = type == "limit" ? double.Parse((string)body["price"], CultureInfo.InvariantCulture) : double.NaN;
+            var price = type == "limit" ? double.Parse(body["price"]!.ToString(), CultureInfo.InvariantCulture) : double.NaN;
+            var size = double.Parse(body["size"]!.ToString(), CultureInfo.InvariantCulture);
+            if (futures && size != Math.Floor(size))
+                return Fail(400, "100001", "size must be whole contracts");
             var order = new OrderRow("o" + Interlocked.Increment(ref nextId), symbol, (string)body["side"], type, price,
-                double.Parse((string)body["size"], CultureInfo.InvariantCulture), DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
+                size, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()) { Futures = futures };
             orders[order.Id] = order;
+            PushOrderChange(order, "open", "open");
             return Ok(new JsonObject { ["orderId"] = order.Id });
         }
 
@@ -201,6 +241,7 @@ public sealed class KuCoinTestServer : LocalServer
             if (!orders.TryGetValue(id, out var order) || !order.Active)
                 return Fail(400, "400100", "order_not_exist_or_not_allow_to_cancel");
             order.Active = false;
+            PushOrderChange(order, "canceled", "done");
             return Ok(new JsonObject { ["cancelledOrderIds"] = new JsonArray(id) });
         }
 
@@ -213,10 +254,98 @@ public sealed class KuCoinTestServer : LocalServer
         ["size"] = Num(o.Size), ["dealSize"] = "0", ["isActive"] = o.Active, ["createdAt"] = o.CreatedAt
     };
 
+    /// <summary>The exchange matches an active order (wholly or in part) at a price: the account's private feed gets the match, and "filled" when nothing remains.</summary>
+    public void Fill(string orderId, double price, double size)
+    {
+        var order = orders[orderId];
+        if (!order.Active)
+            throw new InvalidOperationException("order is not active");
+        size = Math.Min(size, order.Size - order.Filled);
+        order.Filled += size;
+        order.Active = order.Filled < order.Size;
+        PushOrderChange(order, "match", "match", new JsonObject
+        {
+            ["matchPrice"] = Num(price), ["matchSize"] = Num(size), ["tradeId"] = "tr" + Interlocked.Increment(ref nextId), ["liquidity"] = "maker"
+        });
+        if (!order.Active)
+            PushOrderChange(order, "filled", "done");
+        if (order.Futures)
+            MovePosition(order.Symbol, order.Side == "buy" ? size : -size, price);
+    }
+
+    private void MovePosition(string symbol, double signed, double price)
+    {
+        var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+        var old = positions.GetValueOrDefault(symbol) ?? new PositionRow(symbol, 0, 0, now);
+        var quantity = old.Quantity + signed;
+        // Adding to the position averages the entry; reducing keeps it; crossing zero starts at the fill price.
+        var entry = quantity == 0 ? 0 : Math.Sign(quantity) != Math.Sign(old.Quantity) ? price
+            : Math.Abs(quantity) > Math.Abs(old.Quantity) ? (old.Quantity * old.EntryPrice + signed * price) / quantity : old.EntryPrice;
+        var row = new PositionRow(symbol, quantity, entry, old.Quantity == 0 ? now : old.OpenedAt);
+        positions[symbol] = row;
+        var data = PositionJson(row);
+        data["changeReason"] = "positionChange";
+        PushPrivate("/contract/position:" + symbol, "position.change", data);
+    }
+
+    private static JsonObject PositionJson(PositionRow p) => new()
+    {
+        ["id"] = "p-" + p.Symbol, ["symbol"] = p.Symbol, ["currentQty"] = p.Quantity, ["avgEntryPrice"] = p.EntryPrice, ["isOpen"] = p.Quantity != 0,
+        ["openingTimestamp"] = p.OpenedAt, ["settleCurrency"] = "USDT", ["realLeverage"] = 1
+    };
+
+    private void PushPrivate(string topic, string subject, JsonObject data)
+    {
+        var text = new JsonObject { ["type"] = "message", ["topic"] = topic, ["subject"] = subject, ["channelType"] = PRIVATE, ["data"] = data }.ToJsonString();
+        foreach (var (session, topics) in subscriptions)
+            if (session.IsOpen && session.State.ContainsKey(PRIVATE) && topics.ContainsKey(topic))
+                session.Send(text);
+    }
+
+    /// <summary>The exchange cancels an active order itself (e.g. self-trade prevention or expiry).</summary>
+    public void CancelAtExchange(string orderId)
+    {
+        var order = orders[orderId];
+        if (!order.Active)
+            throw new InvalidOperationException("order is not active");
+        order.Active = false;
+        PushOrderChange(order, "canceled", "done");
+    }
+
+    private void PushOrderChange(OrderRow o, string type, string status, JsonObject extra = null)
+    {
+        var data = new JsonObject
+        {
+            ["symbol"] = o.Symbol, ["orderType"] = o.Type, ["side"] = o.Side, ["orderId"] = o.Id, ["type"] = type, ["status"] = status,
+            ["orderTime"] = o.CreatedAt, ["size"] = Num(o.Size), ["filledSize"] = Num(o.Filled), ["remainSize"] = Num(o.Active ? o.Size - o.Filled : 0),
+            ["ts"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() * 1_000_000
+        };
+        if (!double.IsNaN(o.Price))
+            data["price"] = Num(o.Price);
+        foreach (var (key, value) in extra ?? new JsonObject())
+            data[key] = value?.DeepClone();
+        PushPrivate(o.Futures ? "/contractMarket/tradeOrders" : "/spotMarket/tradeOrders", "orderChange", data);
+    }
+
     protected override void OnConnected(WebSocketSession session)
     {
+        // The token is the last segment of the endpoint the bullet gave; an unknown token is refused.
+        if (!tokens.TryGetValue(session.Path[(session.Path.LastIndexOf('/') + 1)..], out var isPrivate))
+        {
+            session.Drop();
+            return;
+        }
+
+        if (isPrivate)
+            session.State[PRIVATE] = true;
         subscriptions[session] = new ConcurrentDictionary<string, byte>();
         session.Send(new JsonObject { ["id"] = "w" + Interlocked.Increment(ref nextId), ["type"] = "welcome" }.ToJsonString());
+    }
+
+    private static IEnumerable<string> Split(string topic)
+    {
+        int colon = topic.IndexOf(':');
+        return colon < 0 ? new[] { topic } : topic[(colon + 1)..].Split(',').Select(s => topic[..(colon + 1)] + s);
     }
 
     protected override void OnMessage(WebSocketSession session, string text)
@@ -229,13 +358,19 @@ public sealed class KuCoinTestServer : LocalServer
             case "ping":
                 session.Send(new JsonObject { ["id"] = id, ["type"] = "pong" }.ToJsonString());
                 break;
+            case "subscribe" when PrivateTopics.Contains(((string)m["topic"]).Split(':')[0]) && !session.State.ContainsKey(PRIVATE):
+                session.Send(new JsonObject { ["id"] = id, ["type"] = "error", ["code"] = 401, ["data"] = "token is not private" }.ToJsonString());
+                break;
             case "subscribe":
-                topics[(string)m["topic"]] = 0;
+                // "prefix:a,b" subscribes the topic of each of a and b.
+                foreach (var topic in Split((string)m["topic"]))
+                    topics[topic] = 0;
                 if ((bool?)m["response"] == true)
                     session.Send(new JsonObject { ["id"] = id, ["type"] = "ack" }.ToJsonString());
                 break;
             case "unsubscribe":
-                topics.TryRemove((string)m["topic"], out _);
+                foreach (var topic in Split((string)m["topic"]))
+                    topics.TryRemove(topic, out _);
                 if ((bool?)m["response"] == true)
                     session.Send(new JsonObject { ["id"] = id, ["type"] = "ack" }.ToJsonString());
                 break;
