@@ -1,6 +1,6 @@
 // Chart centre (h/charta): the level-colouring framework of the volume profile, the cluster cells and the time
-// histogram (ColoringManager, InfoLevel*ColoringSetting and VolumeValueInfo.CustomColoringManager are in the
-// repository and stand on it); absent from the repository, written from those callers. A colouring setting holds
+// histogram (ColoringManager, InfoLevel*ColoringSetting are in the repository and stand on it; the profile's and
+// cluster cells' CustomColoringManager is the repository's VolumeProfileColoring: Missing/VolumeProfile); absent from the repository, written from those callers. A colouring setting holds
 // value levels, each with a colour and an optional alert; a value takes the colour of the highest level it reaches
 // (levels in percent of the range's maximum).
 using System;
@@ -278,19 +278,4 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
         public Color Color { get; }
     }
 
-    /// <summary>The user's custom level colouring of a profile content or of cluster cells.</summary>
-    internal partial class CustomColoringManager : ColoringManagerBase
-    {
-        public List<SettingItem> CreateSettings(SettingItemRelation valueRelation, SettingItemRelation deltaRelation, SettingItemRelation none, SettingItemSeparatorGroup separatorGroup)
-            => this.GetTypedSettings(valueRelation, deltaRelation, none, separatorGroup);
-
-        public void ApplySettings(IList<SettingItem> value, out bool alertsChanged) => this.UpdateSettings(value, out alertsChanged);
-
-        /// <summary>The percent of <paramref name="max"/> of the level a value reaches (0 below the first).</summary>
-        public double GetCustomColoringLevel(long time, double value, double max, int side) => this.GetLevel(time, value, max, side)?.Value ?? 0;
-
-        public Color GetLevelColor(long time, double value, double max, int side) => this.GetColor(time, value, max, side);
-
-        public SolidBrush GetTextColor(long time, double value, double max, int side) => (SolidBrush)this.GetStringBrush(time, value, max, side);
-    }
 }

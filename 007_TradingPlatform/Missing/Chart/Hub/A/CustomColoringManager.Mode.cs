@@ -1,6 +1,7 @@
 // Chart centre (h/chartA): the custom level colouring's mode the cluster chart asks (absent from the repository; its
 // obfuscated generation src/_/VolumeProfileColoring.cs keeps the same two modes, the value-driven one by default): a
-// level's selected colour as it is, or lightened by the value against the extreme.
+// level's selected colour as it is, or lightened by the value against the extreme. The colouring's obfuscated names
+// (난냇.낒낤넃/낒낤낖, h/volprofile) are the same two modes.
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
 {
     internal static class VolumeProfileAnalysisCustomLevelColoringMode
@@ -9,12 +10,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
         {
             SelectedColor,
             SelectedColorChangeByLevelValue,
+            낒낤넃 = SelectedColor,
+            낒낤낖 = SelectedColorChangeByLevelValue,
         }
-    }
-
-    internal partial class CustomColoringManager
-    {
-        public VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode ColoringModeType { get; set; }
-            = VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode.SelectedColorChangeByLevelValue;
     }
 }
