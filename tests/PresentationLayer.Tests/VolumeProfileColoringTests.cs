@@ -1,0 +1,39 @@
+using System.Drawing;
+using System.Reflection;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
+
+namespace PresentationLayer.Tests;
+
+/// <summary>The profile contents' and cluster cells' custom level colouring (the repository's VolumeProfileColoring).</summary>
+public class VolumeProfileColoringTests
+{
+    private const BindingFlags Any = BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic;
+
+    private static object Call(object target, string name, params object[] args)
+        => target.GetType().GetMethods(Any).Where(m => m.Name == name && m.GetParameters().Length == args.Length)
+            .OrderBy(m => m.DeclaringType == target.GetType() ? 0 : 1).First().Invoke(target, args);
+
+    // The cluster chart's cell colouring as its footprint makes it.
+    private static object ClusterCellColouring()
+        => typeof(VolumeProfileContentSettings).GetProperty("CUSTOM_CELL_COLOR_MANAGER", Any)!.GetValue(((VolumeProfileFootprint)Activator.CreateInstance(typeof(VolumeProfileFootprint), Any, null, new object[] { true }, null)!).GeneralContentSettings)!;
+
+    [Fact]
+    public void CellTakesTheColourOfTheHighestLevelItReaches()
+    {
+        var coloring = ClusterCellColouring();
+        var items = (IList<SettingItem>)Call(coloring, "CreateSettings", null, null, null, null);
+        items.First(i => i.Name == "{난낓}").Value = new SelectItem("", 1); // level type: percent of the maximum
+        items.OfType<SettingItemClusterColoringLevel>().ElementAt(1).Value =
+            new VolumeProfileCustomColoringLevel { IsChecked = true, Value = 50, LeftColor = Color.Red, RightColor = Color.Black };
+        var args = new object[] { items, false };
+        Call(coloring, "ApplySettings", args);
+
+        Assert.True((bool)args[1]);
+        Color Back(double value) => (Color)Call(coloring, "GetLevelColor", 0L, value, 100.0, 0);
+        Assert.Equal(Color.Red.ToArgb(), Back(60).ToArgb());
+        Assert.Equal(Color.Black.ToArgb(), ((dynamic)Call(coloring, "GetTextColor", 0L, 60.0, 100.0, 0)).Color.ToArgb());
+        Assert.NotEqual(Color.Red.ToArgb(), Back(30).ToArgb()); // the 25 % level
+        Assert.Equal(0, Back(10).A); // below all levels: no colour
+    }
+}
