@@ -31,4 +31,7 @@ public enum DeltaCalculationType
     // the DOM surface's names (h/domsurface): delta from tick data (the aggressor flag), from quotes (the tick direction)
     TickData = AggressorFlag,
     Quotes = TickDirection,
+    // the DOM model's recent cumulative levels (h/volprofile): delta by the aggressor flag, or by the tick direction
+    Aggressor = AggressorFlag,
+    Tick = TickDirection,
 }

@@ -1,5 +1,6 @@
 // The DOM ladder model's (DOMDataModelBase) helpers absent from the repository, written from its calls: the recent
-// trades' cumulative levels, the book's liquidity changes, the position-in-queue calculator, the session high/low
+// trades' cumulative levels and the book's liquidity changes (the repository's 난냛/LiquidityChangesCalculator under the
+// model's names, h/volprofile), the position-in-queue calculator, the session high/low
 // reader, the VWAP reader and the settings group ids.
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 {
@@ -52,61 +53,56 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         public void Dispose() => CurrentSymbol = null;
     }
 
-    /// <summary>The volumes traded at each price since the symbol was set (or the cache reset), split by aggressor side.</summary>
-    internal class RecentCumulativeLevelsCache : SymbolCacheBase
+    /// <summary>The volumes traded at each price since a reset, by side: the repository's 난냛 (h/volprofile) under the
+    /// names the DOM model and controls call.</summary>
+    internal class RecentCumulativeLevelsCache : 난.난냛
     {
-        private readonly DOMDataModelBase model;
-        private readonly ConcurrentDictionary<double, (double Buy, double Sell)> levels = new();
-
-        public DeltaCalculationTypeWithDefault DeltaCalculation { get; set; }
-
         public RecentCumulativeLevelsCache(DOMDataModelBase model, DeltaCalculationTypeWithDefault deltaCalculation)
+            : base(model, deltaCalculation)
         {
-            this.model = model;
-            DeltaCalculation = deltaCalculation;
         }
 
-        protected override void OnLast(Symbol symbol, Last last)
+        /// <summary>Called on the model's timer (the time resetter's check).</summary>
+        public void UpdateCache() => this.냯();
+
+        public void ResetCache(RecentCumulativeLevelType levelTypes) => this.낿(levelTypes);
+
+        public double GetTotal(RecentCumulativeLevelType levelType) => this.낒(levelType);
+
+        /// <summary>The buy (ask side) and sell (bid side) volumes at a price.</summary>
+        public bool TryGetLevel(double price, out (double Buy, double Sell) level)
         {
-            if (double.IsNaN(last.Price) || double.IsNaN(last.Size))
-                return;
-            bool buy = last.AggressorFlag == AggressorFlag.Buy;
-            levels.AddOrUpdate(last.Price, _ => buy ? (last.Size, 0) : (0, last.Size),
-                (_, v) => buy ? (v.Buy + last.Size, v.Sell) : (v.Buy, v.Sell + last.Size));
+            level = default;
+            if (!this.낿(price, out 너.너냿 item))
+                return false;
+            level = (item.Ask.Cumulative, item.Bid.Cumulative);
+            return true;
         }
-
-        public bool TryGetLevel(double price, out (double Buy, double Sell) level) => levels.TryGetValue(price, out level);
-
-        protected override void Clear() => levels.Clear();
     }
 
-    /// <summary>The size added to and taken from each book level since the symbol was set, from the rows the model builds.</summary>
-    internal class LiquidityChangesCache : SymbolCacheBase
+    /// <summary>The size changes of each book level: the repository's LiquidityChangesCalculator (h/volprofile) under the
+    /// names the DOM model calls.</summary>
+    internal class LiquidityChangesCache : 난.LiquidityChangesCalculator
     {
-        private readonly DOMDataModelBase model;
-        private readonly ConcurrentDictionary<(ScalperDataItemType, double), double> lastSizes = new();
-        private readonly ConcurrentDictionary<(ScalperDataItemType, double), (double Added, double Removed)> changes = new();
-
-        public LiquidityChangesCache(DOMDataModelBase model) => this.model = model;
-
-        public void AddItem(ScalperDataItemBase item)
+        public LiquidityChangesCache(DOMDataModelBase model)
+            : base(model)
         {
-            var key = (item.Type, item.Price);
-            if (lastSizes.TryGetValue(key, out var previous) && previous != item.Size)
-            {
-                double delta = item.Size - previous;
-                changes.AddOrUpdate(key, _ => delta > 0 ? (delta, 0) : (0, -delta),
-                    (_, v) => delta > 0 ? (v.Added + delta, v.Removed) : (v.Added, v.Removed - delta));
-            }
-            lastSizes[key] = item.Size;
         }
 
-        public bool TryGetChange(ScalperDataItemType type, double price, out (double Added, double Removed) change) => changes.TryGetValue((type, price), out change);
+        public void AddItem(ScalperDataItemBase item) => this.Update(item);
 
-        protected override void Clear()
+        /// <summary>Called on the model's timer (the time resetter's check).</summary>
+        public void UpdateCache() => this.CheckTimeReset();
+
+        /// <summary>The sum of a side's size changes at a price since the last reset, as added (positive) or taken (negative).</summary>
+        public bool TryGetChange(ScalperDataItemType type, double price, out (double Added, double Removed) change)
         {
-            lastSizes.Clear();
-            changes.Clear();
+            change = default;
+            if (!this.TryGetLevel(price, out 너.너냩 level) || type != ScalperDataItemType.Ask && type != ScalperDataItemType.Bid)
+                return false;
+            double sum = (type == ScalperDataItemType.Ask ? level.Ask : level.Bid).Cumulative;
+            change = (Math.Max(sum, 0), Math.Max(-sum, 0));
+            return true;
         }
     }
 

@@ -1,0 +1,204 @@
+// Volume profile (h/volprofile, wave 4): the pieces the DOM model's two level caches of the repository name and nothing
+// holds, written from them: the recent cumulative levels cache 난냛 (src/_/VolumeProfileView.cs: traded volume per price
+// by side since a reset, with its time resetter 난낧) and LiquidityChangesCalculator (size added to/taken from each book
+// level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name 난냛 overrides); 너낟 = how values are
+// reset (never, after a time, after a number of trades, at a new trading day); 너냆 = a resetter (handlers told when it
+// triggers, restart, trades fed to it), 난냲 = the trades-count resetter, 난넂 = the new-day resetter; 너냿/난냢 = a recent
+// cumulative level and its side; 너냩/너냗 = a liquidity level and its side; 너냼.낒 = ticks in a price distance.
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
+
+namespace 너
+{
+    internal enum 너낟
+    {
+        [Description("None")]
+        낒냶냀,
+
+        [Description("By time")]
+        낒냶냞,
+
+        [Description("By trades count")]
+        낒냶냼,
+
+        [Description("By trading day")]
+        낒냶넄,
+    }
+
+    /// <summary>A resetter: tells its handlers when values are to be reset.</summary>
+    internal interface 너냆
+    {
+        void 낿(Action<너냆> handler);
+
+        void 낒(Action<너냆> handler);
+
+        /// <summary>Restarts (from now, or from no trades).</summary>
+        void 낒();
+
+        /// <summary>A trade of the symbol.</summary>
+        void 낿(Last last);
+    }
+
+    /// <summary>The calculator base with the hook 난냛 overrides (told the previous calculate state).</summary>
+    internal abstract class 너냋 : LiquidityCalculatorBase
+    {
+        protected override void OnCanCalculateChanged(bool previousCanCalculate) => this.낿(previousCanCalculate);
+
+        protected abstract void 낿(bool canCalculate);
+    }
+
+    /// <summary>A recent cumulative level: the volumes traded at a price on the ask and bid sides and in all.</summary>
+    internal class 너냿
+    {
+        public 난.난냢 Ask { get; } = new 난.난냢();
+
+        public 난.난냢 Bid { get; } = new 난.난냢();
+
+        public 난.난냢 Last { get; } = new 난.난냢();
+
+        public RecentCumulativeLevelType ChangedLevels { get; set; }
+    }
+
+    /// <summary>A liquidity level: the changes of the ask and bid sizes at a price.</summary>
+    internal class 너냩
+    {
+        public 너냗 Ask { get; } = new 너냗();
+
+        public 너냗 Bid { get; } = new 너냗();
+    }
+
+    /// <summary>A side's size changes: the last size seen, the last change, the count of changes and their sum.</summary>
+    internal class 너냗
+    {
+        public double PrevSize { get; set; }
+
+        public double ChangeSize { get; set; }
+
+        public int LiquidityChangesCount { get; set; }
+
+        public double Cumulative { get; set; }
+
+        /// <summary>Resets the sum of changes.</summary>
+        public void 낭() => this.Cumulative = 0;
+
+        /// <summary>Resets the count of changes.</summary>
+        public void 낒() => this.LiquidityChangesCount = 0;
+
+        /// <summary>Resets the last change.</summary>
+        public void 낿() => this.ChangeSize = 0;
+    }
+
+    internal static class 너냼
+    {
+        /// <summary>The ticks (of the custom tick size) in a price distance.</summary>
+        public static decimal 낒(Symbol symbol, double price, decimal distance, bool roundToTicks, double customTickSize)
+            => symbol.GetTicksCount(price, distance, roundToTicks, customTickSize);
+    }
+}
+
+namespace 난
+{
+    /// <summary>A side of a recent cumulative level: the volume traded since its last reset.</summary>
+    internal class 난냢
+    {
+        public double Cumulative { get; set; }
+
+        public long LastUpdatedTime { get; set; }
+
+        public void 낿(Last last)
+        {
+            if (!double.IsNaN(last.Size))
+                this.Cumulative += last.Size;
+        }
+
+        /// <summary>Resets the volume at a time.</summary>
+        public void 낿(long ticks)
+        {
+            this.Cumulative = 0;
+            this.LastUpdatedTime = ticks;
+        }
+    }
+
+    /// <summary>Triggers after a number of trades.</summary>
+    internal class 난냲 : 너.너냆, IDisposable, ICustomizable
+    {
+        private const string TradesCountKey = "ResetTradesCount";
+        private event Action<너.너냆> Triggered;
+        private int count;
+
+        internal int TradesCount { get; set; } = 1000;
+
+        public void 낿(Action<너.너냆> handler) => this.Triggered += handler;
+
+        public void 낒(Action<너.너냆> handler) => this.Triggered -= handler;
+
+        public void 낒() => this.count = 0;
+
+        public void 낿(Last last)
+        {
+            if (++this.count < this.TradesCount)
+                return;
+            this.Triggered?.Invoke(this);
+            this.낒();
+        }
+
+        public IList<SettingItem> Settings
+        {
+            get => new List<SettingItem> { new SettingItemInteger(TradesCountKey, this.TradesCount, 30) { Minimum = 1, Text = loc._(TradesCountKey) } };
+            set
+            {
+                if (value.GetItemByName(TradesCountKey) is SettingItem item && item.Value != null)
+                    this.TradesCount = Math.Max(1, Convert.ToInt32(item.Value));
+            }
+        }
+
+        public void Dispose()
+        {
+        }
+    }
+
+    /// <summary>Triggers at the first trade of a new (UTC) trading day of the symbol.</summary>
+    internal class 난넂 : 너.너냆, IDisposable, ICustomizable
+    {
+        private event Action<너.너냆> Triggered;
+        private DateTime day;
+
+        public Symbol CurrentSymbol { get; set; }
+
+        public void 낿(Action<너.너냆> handler) => this.Triggered += handler;
+
+        public void 낒(Action<너.너냆> handler) => this.Triggered -= handler;
+
+        public void 낒() => this.day = default;
+
+        public void 낿(Last last)
+        {
+            var tradeDay = last.Time.Date;
+            if (this.day != default && tradeDay > this.day)
+                this.Triggered?.Invoke(this);
+            if (tradeDay > this.day)
+                this.day = tradeDay;
+        }
+
+        public IList<SettingItem> Settings
+        {
+            get => new List<SettingItem>();
+            set { }
+        }
+
+        public void Dispose()
+        {
+        }
+    }
+
+    internal static class DeltaCalculationTypeWithDefaultExtensions
+    {
+        public static DeltaCalculationType ConvertToDeltaCalculationType(this DeltaCalculationTypeWithDefault deltaCalculation, Symbol symbol)
+            => VolumeProfileUtils.ConvertToDeltaCalculationType(deltaCalculation, symbol);
+    }
+}
