@@ -1,11 +1,14 @@
 using System.Drawing;
 using System.Reflection;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.LadderView.Model;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
 namespace PresentationLayer.Tests;
 
-/// <summary>The profile contents' and cluster cells' custom level colouring (the repository's VolumeProfileColoring).</summary>
+/// <summary>The profile contents' and cluster cells' custom level colouring (the repository's VolumeProfileColoring) and
+/// the DOM model's recent cumulative levels (the repository's 난냛).</summary>
 public class VolumeProfileColoringTests
 {
     private const BindingFlags Any = BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic;
@@ -35,5 +38,28 @@ public class VolumeProfileColoringTests
         Assert.Equal(Color.Black.ToArgb(), ((dynamic)Call(coloring, "GetTextColor", 0L, 60.0, 100.0, 0)).Color.ToArgb());
         Assert.NotEqual(Color.Red.ToArgb(), Back(30).ToArgb()); // the 25 % level
         Assert.Equal(0, Back(10).A); // below all levels: no colour
+    }
+
+    private class NoTradeObjects : IShowInSpread
+    {
+        public ICollection<double> GetTradeObjectsPrices() => new List<double>();
+    }
+
+    // The DOM ladder's recent cumulative levels sum the volume traded at each price of its symbol.
+    [Fact]
+    public void DomModelSumsTheVolumeTradedAtEachPrice()
+    {
+        var symbol = TestMarket.AddSymbol("RCL");
+        var model = new DOMDataModelBase(new NoTradeObjects()) { Symbol = symbol };
+        var cache = typeof(DOMDataModelBase).GetProperty("RecentCumulativeLevelsCache", Any)!.GetValue(model)!;
+
+        TestMarket.Vendor.PushLast(symbol.Id, 10.00);
+        TestMarket.Vendor.PushLast(symbol.Id, 10.00);
+        TestMarket.Vendor.PushLast(symbol.Id, 10.01);
+
+        Assert.Equal(3.0, (double)Call(cache, "GetTotal", RecentCumulativeLevelType.Last));
+        Call(cache, "ResetCache", RecentCumulativeLevelType.Last);
+        Assert.Equal(0.0, (double)Call(cache, "GetTotal", RecentCumulativeLevelType.Last));
+        model.Dispose();
     }
 }
