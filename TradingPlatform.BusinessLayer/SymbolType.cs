@@ -60,4 +60,5 @@ public enum SymbolType
     OptionCalendarSpreadStrategy = 140,
     Margin = 400, // the POC line's margin symbols (h/chartD)
     Option_Binary = 141, // a binary option (046's event trading panel, h/bind)
+    DarkPool = 142, // a dark pool symbol: the DOM ladder allows no mouse trading on it (h/domcontrol)
 }

@@ -94,4 +94,7 @@ public enum VisibilityMode
     // own); settings kept and reachable from scripts, not shown
     ShowAsChildren = OnlyChildRow,
     ScriptMode = HiddenInGUI,
+    // the DOM ladder's settings (h/domcontrol): a split column's switch shown or hidden by the split setting
+    ForceShow = Visible,
+    ForceHide = HiddenInGUI,
 }

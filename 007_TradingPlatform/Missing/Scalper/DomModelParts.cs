@@ -53,7 +53,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
     }
 
     /// <summary>The volumes traded at each price since the symbol was set (or the cache reset), split by aggressor side.</summary>
-    internal class RecentCumulativeLevelsCache : SymbolCacheBase
+    internal partial class RecentCumulativeLevelsCache : SymbolCacheBase
     {
         private readonly DOMDataModelBase model;
         private readonly ConcurrentDictionary<double, (double Buy, double Sell)> levels = new();
@@ -81,7 +81,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
     }
 
     /// <summary>The size added to and taken from each book level since the symbol was set, from the rows the model builds.</summary>
-    internal class LiquidityChangesCache : SymbolCacheBase
+    internal partial class LiquidityChangesCache : SymbolCacheBase
     {
         private readonly DOMDataModelBase model;
         private readonly ConcurrentDictionary<(ScalperDataItemType, double), double> lastSizes = new();

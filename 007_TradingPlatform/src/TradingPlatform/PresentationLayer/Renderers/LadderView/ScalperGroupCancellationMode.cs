@@ -12,6 +12,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
         [Description("Cancel first")]
         First,
         [Description("Cancel last")]
-        Last
+        Last,
+        // the DOM order columns (h/domcontrol): cancel all at once, in the cancel priority
+        AllSimultaneously = All
     }
 }

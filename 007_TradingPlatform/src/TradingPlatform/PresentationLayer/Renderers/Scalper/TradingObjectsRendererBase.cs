@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.LadderView.Model;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
@@ -114,7 +115,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
         public override string TotalText => TotalVolumeText;
 
-        public PositionInQueueCalculator PositionInQueueCalculator => DomModel.PositionInQueueCalculator;
+        public PositionInQueueCalculator PositionInQueueCalculator => DomModel.PositionInQueueCalculator as PositionInQueueCalculator;
 
         internal PositionInQueueDisplayingType PositionInQueueDisplayingType => DomModel.PositionInQueueDisplayingType;
     

@@ -17,9 +17,9 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.BalanceRende
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationChangesRenderers;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRenderers;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.VolumeMapRenderers;
-using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Controls;
+using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 
 public sealed class DOMControl :
     ScalperControlBase,

@@ -1,0 +1,11 @@
+// DOM control (h/domcontrol): names the trading-objects column uses for classes the repository holds under other names.
+// The order/position comparers of the cancel/modify priority are Plugins/Scalper/Comparers.cs's: FIFO = ascending by time
+// (OpenTime comparer), LIFO = descending (LastUpdateTime comparer), max volume = by quantity (Volume comparer).
+global using OrderFifoComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalOrderComparer_OpenTime;
+global using OrderLifoComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalOrderComparer_LastUpdateTime;
+global using OrderMaxVolumeComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalOrderComparer_Volume;
+global using PositionFifoComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalPositionComparer_OpenTime;
+global using PositionLifoComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalPositionComparer_LastUpdateTime;
+global using PositionMaxVolumeComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalPositionComparer_Volume;
+// `LocalOrders.LocalOrderEventArgs`: the core's local orders namespace.
+global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;

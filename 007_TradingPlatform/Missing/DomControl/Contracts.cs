@@ -1,0 +1,156 @@
+// DOM control (h/domcontrol): the contracts DOMControl implements and its column renderers take, written from their
+// callers (DOMControl, TradingObjectsRendererBase); the repository holds none of them.
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.LadderView.Model;
+using TradingPlatform.PresentationLayer.Renderers.LadderView;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Scalper
+{
+    /// <summary>What a ladder's columns read from the control: the order type a click places and the spread state.</summary>
+    public interface IShowSpread
+    {
+        /// <summary>The order type a click on a size cell places (limit, or stop with Shift / the stop setting).</summary>
+        OrderType OrderType { get; }
+
+        /// <summary>The quantity editing overlay is shown (clicks don't trade then).</summary>
+        bool InEditQuantityMode { get; }
+
+        bool CollapseSpread { get; }
+
+        /// <summary>The price of the row under the mouse in a trading column (NaN: none).</summary>
+        double MouseOnPrice { get; }
+
+        /// <summary>The frame pen of the new order there (buy/sell colour).</summary>
+        Pen NewOrderRectanglePen { get; }
+    }
+
+    /// <summary>A ladder whose columns share the width (fractions of it) or keep their own pixel widths.</summary>
+    public interface IAutoSizeColumnsControl
+    {
+        bool AutoSizeColumns { get; set; }
+
+        bool AdjustPanelWidth { get; set; }
+
+        int TotalColumnsWidth { get; }
+
+        event Action OnLayoutRenderers;
+
+        void FitAllColumnsWidth();
+    }
+
+    /// <summary>A ladder that can collapse the empty rows between the best bid and ask.</summary>
+    public interface ICollapsedSpreadControl
+    {
+        bool CollapseSpread { get; set; }
+
+        event Action CollapseSpreadChanged;
+    }
+
+    /// <summary>A ladder that keeps the price centred.</summary>
+    public interface IAutoCenteringControl
+    {
+        AutoCenteringMode AutoCenteringMode { get; set; }
+
+        ScalperAutocenterDirection CenterDirection { get; }
+
+        event Action AutocenterChanged;
+
+        event Action AutocenterBehaviourChanged;
+    }
+
+    /// <summary>A ladder that can show the implied order book.</summary>
+    public interface IImpliedOrderBookControl
+    {
+        ImplicitOrderBookType BookType { get; set; }
+
+        bool SupportImpliedBook { get; }
+
+        event Action BookTypeChanged;
+    }
+
+    /// <summary>A column that feeds on one of the model's caches (book changes, recent trades): the cache runs while one is active.</summary>
+    public interface IScalperCacheClientRenderer
+    {
+        bool IsActiveCacheClient { get; }
+    }
+
+    /// <summary>A column showing trading objects (orders, SL/TP) by price.</summary>
+    public interface ITradingObjectsRenderer : IShowInSpread
+    {
+        Symbol Symbol { get; }
+
+        bool IsMouseTraidingOn { get; }
+
+        string SourceTitle { get; }
+
+        void Close(double price);
+    }
+
+    /// <summary>The renderer that owns the order columns' pop-ups (the sub-orders block).</summary>
+    internal interface ITradingObjectsRendererParent
+    {
+        void ShowSubOrders(ITradingObjectsRenderer renderer, VisibleObject visibleObject, Rectangle rectangle);
+    }
+
+    /// <summary>A column width change asked by dragging the column's right edge.</summary>
+    public sealed class ScalperColumnUpdate
+    {
+        public ScalperColumnRendererBase Column { get; }
+
+        public int NewWidth { get; }
+
+        public ScalperColumnUpdate(ScalperColumnRendererBase column, int newWidth)
+        {
+            Column = column;
+            NewWidth = newWidth;
+        }
+    }
+
+    /// <summary>The labels the order columns write on an order (by its type) and on its parts; set in the DOM settings.</summary>
+    public sealed class OrderTypeLabels
+    {
+        public string LimitOrder = "LMT";
+        public string StopOrder = "STP";
+        public string StopLimit = "STL";
+        public string SL = "SL";
+        public string TP = "TP";
+        public string Qty = "Qty";
+        public string Queue = "Q";
+        public string Points = "pt";
+        public string Ticks = "t";
+
+        public string For(OrderType orderType) => orderType?.Behavior switch
+        {
+            OrderTypeBehavior.Stop => StopOrder,
+            OrderTypeBehavior.StopLimit => StopLimit,
+            OrderTypeBehavior.Limit => LimitOrder,
+            _ => orderType?.Name ?? string.Empty
+        };
+    }
+
+    /// <summary>A translucent band the order columns paint over the rows a new buy/sell would take.</summary>
+    public sealed class HighlightArea
+    {
+        public Color BackColor;
+        public Color TextColor;
+        public Color Color;
+        public Color ForeColor;
+        public string Text;
+
+        public void Draw(Graphics gr, Rectangle rectangle, Font font)
+        {
+            using (var back = new SolidBrush(BackColor))
+                gr.FillRectangle(back, rectangle);
+            using (var pen = new Pen(Color))
+                gr.DrawRectangle(pen, rectangle);
+            if (!string.IsNullOrEmpty(Text) && font != null)
+                using (var text = new SolidBrush(TextColor))
+                    gr.DrawString(Text, font, text, rectangle.X + 2, rectangle.Y);
+        }
+    }
+}

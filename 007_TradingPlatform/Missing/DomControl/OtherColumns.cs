@@ -1,0 +1,449 @@
+// DOM control (h/domcontrol): the DOM ladder's other columns, written from DOMControl's calls (absent from the
+// repository): price, order comments, recent trade sizes (from the model's recent-trades cache), book changes (from its
+// liquidity-changes cache), P/L at each price and the volume-analysis columns (trades per price since the column was
+// (re)calculated).
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Globalization;
+using System.Linq;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.LadderView.Model;
+using TradingPlatform.PresentationLayer.Renderers.LadderView;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Renderers.LadderView.Model;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationChangesRenderers;
+
+namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
+{
+    /// <summary>The price of each row; the session high/low rows are marked when asked.</summary>
+    public class PriceRenderer : ScalperColumnRenderer, IScalperCacheClientRenderer
+    {
+        private readonly IShowSpread control;
+        private readonly IShowInSpread tradeObjects;
+        private bool highLowVisible;
+
+        /// <summary>The rows should be centred again on the price (the context menu's re-centre).</summary>
+        public event Action PriceUpdated;
+
+        /// <summary>The column's use of the recent-trades cache changed.</summary>
+        public event Action PriceTicked;
+
+        public bool HighLowVisible
+        {
+            get => highLowVisible;
+            set
+            {
+                highLowVisible = value;
+                PriceTicked?.Invoke();
+            }
+        }
+
+        public bool DayHighLowZoneVisible { get; set; }
+
+        /// <summary>The price column marks the last traded row, read from the recent-trades cache while the high/low is shown.</summary>
+        public bool IsActiveCacheClient => Visible && HighLowVisible;
+
+        public PriceRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl, IShowSpread control, IShowInSpread tradeObjects)
+            : base(settings, model, nativeControl)
+        {
+            this.control = control;
+            this.tradeObjects = tradeObjects;
+            ContentAligment = NativeAlignment.Center;
+        }
+
+        public override string GetCellText(ScalperDataItemBase item)
+            => item == null || double.IsNaN(item.Price) ? null : Level2Model?.Symbol?.FormatPrice(item.Price) ?? item.Price.ToString(CultureInfo.InvariantCulture);
+
+        protected override Color GetCellBackColor(ScalperDataItemBase item)
+        {
+            if (item == null)
+                return Color.Empty;
+            var theme = Application.Instance?.Themes?.SelectedTheme;
+            if (HighLowVisible && (item.AdditionalType & (ScalperDataItemAdditionalType.High | ScalperDataItemAdditionalType.Low)) != 0)
+                return Color.FromArgb(80, theme?.AccentColor ?? Color.Goldenrod);
+            if (DayHighLowZoneVisible && Level2Model != null && item.Price <= Level2Model.CurrentHigh && item.Price >= Level2Model.CurrentLow)
+                return Color.FromArgb(25, theme?.AccentColor ?? Color.Goldenrod);
+            if ((item.AdditionalType & ScalperDataItemAdditionalType.Last) != 0)
+                return Color.FromArgb(60, theme?.AccentColor ?? Color.Goldenrod);
+            return Color.Empty;
+        }
+
+        public IEnumerable<NativeMenuItem> GetContextMenu()
+        {
+            yield return new NativeMenuItem { Text = loc._(nameof(PriceUpdated)), Action = _ => PriceUpdated?.Invoke() };
+        }
+    }
+
+    /// <summary>A column whose values are loaded on request (the comment columns).</summary>
+    public abstract class ScalperLabelRenderer : ScalperColumnRenderer
+    {
+        protected readonly DOMDataModelBase DataModel;
+        private volatile Dictionary<double, string> labels = new();
+
+        protected ScalperLabelRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
+            : base(settings, model, nativeControl)
+        {
+            DataModel = dataModel;
+        }
+
+        /// <summary>The label of each price (the rows' texts).</summary>
+        protected abstract Dictionary<double, string> LoadLabels();
+
+        public void RequestDataReset() => labels = LoadLabels() ?? new Dictionary<double, string>();
+
+        public override void TickAsync()
+        {
+            base.TickAsync();
+            if (Visible)
+                RequestDataReset();
+        }
+
+        public override string GetCellText(ScalperDataItemBase item) => item != null && labels.TryGetValue(item.Price, out var text) ? text : null;
+    }
+
+    /// <summary>The comments of the account's working orders on the symbol, at their prices.</summary>
+    public class OrderCommentRenderer : ScalperLabelRenderer
+    {
+        public OrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
+            : base(settings, dataModel, model, nativeControl) { }
+
+        protected virtual bool Includes(IOrder order) => order.Account == Level2Model.Account;
+
+        protected override Dictionary<double, string> LoadLabels()
+        {
+            var symbol = Level2Model?.Symbol;
+            if (symbol == null)
+                return null;
+            return Core.Instance.GetOrdersAndLocalOrders()
+                .Where(o => symbol.IsSameAs(o.Symbol) && Includes(o) && !string.IsNullOrEmpty(o.Comment))
+                .GroupBy(o => symbol.RoundPriceToTickSize(double.IsNaN(o.Price) ? o.TriggerPrice : o.Price, DataModel?.CustomTickSize ?? double.NaN))
+                .ToDictionary(g => g.Key, g => string.Join("; ", g.Select(o => o.Comment)));
+        }
+    }
+
+    /// <summary>The comments of other accounts' orders on the symbol (the orders this ladder did not place).</summary>
+    public class ExternalOrderCommentRenderer : OrderCommentRenderer
+    {
+        public ExternalOrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
+            : base(settings, dataModel, model, nativeControl) { }
+
+        protected override bool Includes(IOrder order) => order.Account != Level2Model.Account;
+    }
+
+    /// <summary>Traded volume per price from the model's recent-trades cache (since the last reset).</summary>
+    public abstract class RecentCumulativeSizeRenderer : ScalperColumnRenderer, IScalperCacheClientRenderer
+    {
+        private Action<RecentCumulativeLevelType> providerReset;
+        private Action<RecentCumulativeLevelType> dataProvider;
+
+        protected abstract RecentCumulativeLevelType LevelType { get; }
+
+        public bool IsActiveCacheClient => Visible;
+
+        protected RecentCumulativeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        {
+            ContentAligment = NativeAlignment.Right;
+        }
+
+        public void SubscribeProviderReset(Action<RecentCumulativeLevelType> handler) => providerReset += handler;
+
+        public void DetachProviderReset(Action<RecentCumulativeLevelType> handler) => providerReset -= handler;
+
+        public void SubscribeDataProvider(Action<RecentCumulativeLevelType> handler) => dataProvider += handler;
+
+        public void DetachDataProvider(Action<RecentCumulativeLevelType> handler) => dataProvider -= handler;
+
+        protected abstract double Select((double Buy, double Sell) level);
+
+        public override string GetCellText(ScalperDataItemBase item)
+        {
+            if (item == null || DomModel?.RecentCumulativeLevelsCache == null || !DomModel.RecentCumulativeLevelsCache.TryGetLevel(item.Price, out var level))
+                return null;
+            var value = Select(level);
+            return value > 0 ? FormatQuantity(value) : null;
+        }
+
+        /// <summary>The context menu's reset: counting starts over for this column's side.</summary>
+        public override IEnumerable<NativeMenuItem> GetMenuItems(NativeMouseEventArgs e)
+            => Rectangle.Contains(e.Location) ? new[] { new NativeMenuItem { Text = loc._(nameof(SubscribeProviderReset)), Action = _ => providerReset?.Invoke(LevelType) } } : null;
+    }
+
+    public abstract class RecentTradeSizeRenderer : RecentCumulativeSizeRenderer
+    {
+        protected readonly bool ResetOnNewSession;
+
+        protected RecentTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, bool resetOnNewSession, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        {
+            ResetOnNewSession = resetOnNewSession;
+        }
+    }
+
+    /// <summary>Volume sold (traded at the bid) per price.</summary>
+    public class RecentBidTradeSizeRenderer : RecentTradeSizeRenderer
+    {
+        public RecentBidTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, bool resetOnNewSession, IRenderingNativeControl nativeControl) : base(settings, model, resetOnNewSession, nativeControl) { }
+
+        protected override RecentCumulativeLevelType LevelType => RecentCumulativeLevelType.Bid;
+
+        protected override double Select((double Buy, double Sell) level) => level.Sell;
+    }
+
+    /// <summary>Volume bought (traded at the ask) per price.</summary>
+    public class RecentAskTradeSizeRenderer : RecentTradeSizeRenderer
+    {
+        public RecentAskTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, bool resetOnNewSession, IRenderingNativeControl nativeControl) : base(settings, model, resetOnNewSession, nativeControl) { }
+
+        protected override RecentCumulativeLevelType LevelType => RecentCumulativeLevelType.Ask;
+
+        protected override double Select((double Buy, double Sell) level) => level.Buy;
+    }
+
+    /// <summary>All volume traded per price.</summary>
+    public class RecentLastTradeSizeRenderer : ScalperColumnRenderer, IScalperCacheClientRenderer
+    {
+        /// <summary>The column was reset or shown/hidden (the control re-checks the cache's clients).</summary>
+        public event Action ResetEvent;
+
+        public bool IsActiveCacheClient => Visible;
+
+        public override bool Visible
+        {
+            get => base.Visible;
+            set
+            {
+                base.Visible = value;
+                ResetEvent?.Invoke();
+            }
+        }
+
+        public RecentLastTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        {
+            ContentAligment = NativeAlignment.Right;
+        }
+
+        public override string GetCellText(ScalperDataItemBase item)
+            => item != null && DomModel?.RecentCumulativeLevelsCache != null && DomModel.RecentCumulativeLevelsCache.TryGetLevel(item.Price, out var level) && level.Buy + level.Sell > 0
+                ? FormatQuantity(level.Buy + level.Sell) : null;
+    }
+
+    /// <summary>Book changes per price (size added and taken since the cache was reset), for the bid, ask or both sides.</summary>
+    internal abstract class ScalperLiquidityChangesRendererBase : ScalperColumnRenderer, IScalperCacheClientRenderer
+    {
+        protected readonly LiquidityChangesCache Cache;
+        private Action providerReset;
+
+        public ScalperLiquidityChangesDataType DataType { get; set; }
+
+        public bool IsActiveCacheClient => Visible;
+
+        protected ScalperLiquidityChangesRendererBase(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        {
+            Cache = cache;
+        }
+
+        public void SubscribeProviderReset(Action handler) => providerReset += handler;
+
+        protected (double Added, double Removed) ChangeAt(double price)
+        {
+            (double Added, double Removed) total = (0, 0);
+            if (DataType != ScalperLiquidityChangesDataType.Ask && Cache.TryGetChange(ScalperDataItemType.Bid, price, out var bid))
+                total = (total.Added + bid.Added, total.Removed + bid.Removed);
+            if (DataType != ScalperLiquidityChangesDataType.Bid && Cache.TryGetChange(ScalperDataItemType.Ask, price, out var ask))
+                total = (total.Added + ask.Added, total.Removed + ask.Removed);
+            return total;
+        }
+
+        public override IEnumerable<NativeMenuItem> GetMenuItems(NativeMouseEventArgs e)
+            => Rectangle.Contains(e.Location) ? new[] { new NativeMenuItem { Text = loc._(nameof(SubscribeProviderReset)), Action = _ => providerReset?.Invoke() } } : null;
+    }
+
+    /// <summary>The net change of the book's size at each price (added less taken).</summary>
+    internal class ScalperLiquidityChangesRenderer : ScalperLiquidityChangesRendererBase
+    {
+        public ScalperLiquidityChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
+
+        public override string GetCellText(ScalperDataItemBase item)
+        {
+            if (item == null)
+                return null;
+            var change = ChangeAt(item.Price);
+            var net = change.Added - change.Removed;
+            return net == 0 ? null : (net > 0 ? "+" : "-") + FormatQuantity(Math.Abs(net));
+        }
+    }
+
+    /// <summary>The size added and taken at each price, side by side.</summary>
+    internal class ScalperLiquidityChangesNumbersRenderer : ScalperLiquidityChangesRendererBase
+    {
+        public ScalperLiquidityChangesNumbersRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
+
+        public override string GetCellText(ScalperDataItemBase item)
+        {
+            if (item == null)
+                return null;
+            var change = ChangeAt(item.Price);
+            return change.Added == 0 && change.Removed == 0 ? null : $"+{FormatQuantity(change.Added)} -{FormatQuantity(change.Removed)}";
+        }
+    }
+
+    /// <summary>The net book change summed from the best price out to each row of the side.</summary>
+    internal class ScalperLiquidityCumulativeChangesRenderer : ScalperLiquidityChangesRendererBase
+    {
+        public ScalperLiquidityCumulativeChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
+
+        public override string GetCellText(ScalperDataItemBase item)
+        {
+            var items = Level2Model?.Items?.ToArray();
+            if (item == null || items == null)
+                return null;
+            var sameSide = items.Where(i => i != null && i.Type == item.Type && i.Type != ScalperDataItemType.Spread);
+            var fromBest = item.Type == ScalperDataItemType.Ask ? sameSide.Where(i => i.Price <= item.Price) : sameSide.Where(i => i.Price >= item.Price);
+            var sum = fromBest.Sum(i => { var c = ChangeAt(i.Price); return c.Added - c.Removed; });
+            return sum == 0 ? null : (sum > 0 ? "+" : "-") + FormatQuantity(Math.Abs(sum));
+        }
+    }
+
+    /// <summary>The account's open P/L on the symbol if the price went to each row.</summary>
+    public class ProfitLossRenderer : ScalperColumnRenderer
+    {
+        public Symbol CurrentSymbol { get; set; }
+
+        public Account CurrentAccount { get; set; }
+
+        public ProfitLossRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        {
+            ContentAligment = NativeAlignment.Right;
+        }
+
+        public override string GetCellText(ScalperDataItemBase item)
+        {
+            var symbol = CurrentSymbol ?? Level2Model?.Symbol;
+            var account = CurrentAccount ?? Level2Model?.Account;
+            if (item == null || symbol == null || account == null)
+                return null;
+            var positions = Core.Instance.Positions.Where(p => p.Account == account && symbol.IsSameAs(p.Symbol)).ToArray();
+            if (positions.Length == 0)
+                return null;
+            var pnl = positions.Sum(p => (item.Price - p.OpenPrice) * p.Quantity * (p.Side == Side.Buy ? 1 : -1) * (double.IsNaN(symbol.LotSize) || symbol.LotSize == 0 ? 1 : symbol.LotSize));
+            return symbol.FormatPrice(pnl);
+        }
+    }
+
+    public enum VolumeAnalysisRefreshMode
+    {
+        Calc,
+        Restore
+    }
+
+    /// <summary>One volume-analysis value per price (volume, buy/ask volume, sell/bid volume, delta, trades) from the
+    /// symbol's trades since the column was calculated.</summary>
+    public class VolumeAnalysisRenderer : ScalperColumnRenderer
+    {
+        protected readonly ConcurrentDictionary<double, (double Buy, double Sell, int Trades)> Levels = new();
+        private ConcurrentDictionary<double, (double Buy, double Sell, int Trades)> cached;
+        private Symbol subscribed;
+
+        public VolumeAnalysisField FieldType { get; set; }
+
+        public int UniqueID { get; set; }
+
+        public VolumeAnalysisRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        {
+            ContentAligment = NativeAlignment.Right;
+        }
+
+        public void Refresh(VolumeAnalysisRefreshMode mode)
+        {
+            if (mode == VolumeAnalysisRefreshMode.Restore)
+            {
+                RestoreAnalysisFromCache();
+                return;
+            }
+            var symbol = Level2Model?.Symbol;
+            if (subscribed != symbol)
+            {
+                if (subscribed != null)
+                    subscribed.NewLast -= OnLast;
+                subscribed = symbol;
+                if (subscribed != null)
+                    subscribed.NewLast += OnLast;
+            }
+            ResetVolumeAnalysis();
+        }
+
+        private void OnLast(Symbol symbol, Last last)
+        {
+            if (double.IsNaN(last.Price) || double.IsNaN(last.Size))
+                return;
+            var price = symbol.RoundPriceToTickSize(last.Price, DomModel?.CustomTickSize ?? double.NaN);
+            var buy = last.AggressorFlag == AggressorFlag.Buy;
+            Levels.AddOrUpdate(price, _ => buy ? (last.Size, 0, 1) : (0, last.Size, 1), (_, v) => buy ? (v.Buy + last.Size, v.Sell, v.Trades + 1) : (v.Buy, v.Sell + last.Size, v.Trades + 1));
+        }
+
+        /// <summary>Starts over (the previous values are kept to restore).</summary>
+        public void ResetVolumeAnalysis()
+        {
+            cached = new ConcurrentDictionary<double, (double, double, int)>(Levels);
+            Levels.Clear();
+        }
+
+        public void RestoreAnalysisFromCache()
+        {
+            if (cached == null)
+                return;
+            foreach (var level in cached)
+                Levels.AddOrUpdate(level.Key, level.Value, (_, v) => (v.Buy + level.Value.Buy, v.Sell + level.Value.Sell, v.Trades + level.Value.Trades));
+            cached = null;
+        }
+
+        public void OnCustomTickSizeChanged() => Refresh(VolumeAnalysisRefreshMode.Calc);
+
+        protected double ValueOf((double Buy, double Sell, int Trades) level) => FieldType switch
+        {
+            VolumeAnalysisField.Ask or VolumeAnalysisField.BuyVolume => level.Buy,
+            VolumeAnalysisField.Bid or VolumeAnalysisField.SellVolume => level.Sell,
+            VolumeAnalysisField.Delta or VolumeAnalysisField.Delta_bid_ask => level.Buy - level.Sell,
+            VolumeAnalysisField.Trades => level.Trades,
+            _ => level.Buy + level.Sell
+        };
+
+        public override string GetCellText(ScalperDataItemBase item)
+        {
+            if (item == null || !Levels.TryGetValue(item.Price, out var level))
+                return null;
+            var value = ValueOf(level);
+            return value == 0 ? null : (value < 0 ? "-" : string.Empty) + FormatQuantity(Math.Abs(value));
+        }
+
+        public override void Localize()
+        {
+            base.Localize();
+            ToolTip = FieldType.ToString();
+        }
+
+        public override void Dispose()
+        {
+            if (subscribed != null)
+                subscribed.NewLast -= OnLast;
+            subscribed = null;
+            base.Dispose();
+        }
+    }
+
+    /// <summary>The volume-analysis column in its table form (one field, values kept across resets).</summary>
+    public class ScalperVolumeAnalysisRenderer : VolumeAnalysisRenderer
+    {
+        public ScalperVolumeAnalysisRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, VolumeAnalysisField field, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        {
+            FieldType = field;
+        }
+
+        public void ResetCache() => ResetVolumeAnalysis();
+
+        public void RestoreCachedValues() => RestoreAnalysisFromCache();
+    }
+}
