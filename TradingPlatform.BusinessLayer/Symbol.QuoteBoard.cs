@@ -14,6 +14,8 @@ public partial class Symbol
     /// <summary>The price rounded to the nearest multiple of the given tick size (not the symbol's own).</summary>
     public double RoundPriceToTickSize(double price, double tickSize)
     {
+        if (double.IsNaN(tickSize))
+            return this.RoundPriceToTickSize(price); // no custom tick size (the DOM ladder's order columns pass NaN): the symbol's own
         if (double.IsNaN(price) || double.IsInfinity(price) || tickSize <= 0)
             return price;
         return Math.Round(Math.Round(price / tickSize) * tickSize, GetDecimals(tickSize));

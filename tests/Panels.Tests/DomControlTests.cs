@@ -1,0 +1,169 @@
+using System.Drawing;
+using System.Reflection;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Native;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.LadderView.Model;
+using TradingPlatform.PresentationLayer.Renderers.LadderView;
+using TradingPlatform.PresentationLayer.Renderers.Scalper;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Controls;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
+
+namespace Panels.Tests;
+
+/// <summary>The DOM ladder's broker: a symbol with its book, limit/stop order types; placed orders rest at their price.</summary>
+public class DomControlTestVendor : Vendor
+{
+    public const string VENDOR_NAME = "Panels DOM control vendor";
+    public const string ACCOUNT_ID = "DOM-ACCOUNT";
+    public readonly List<PlaceOrderRequestParameters> Placed = new();
+    public readonly List<string> Cancelled = new();
+    private int lastId;
+
+    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
+
+    public override IList<MessageAccount> GetAccounts(CancellationToken token)
+        => new List<MessageAccount> { new() { AccountId = ACCOUNT_ID, AccountName = ACCOUNT_ID, Balance = 10000 } };
+
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+        => new List<OrderType> { new MarketOrderType(TimeInForce.Day), new LimitOrderType(TimeInForce.GTC), new StopOrderType(TimeInForce.GTC) };
+
+    public void SendSymbol(string id, double bid, double ask)
+    {
+        this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.5, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk });
+        this.PushMessage(new Quote(id, bid, 1, ask, 1, DateTime.UtcNow));
+    }
+
+    public void SendBook(string id, (double Price, double Size)[] bids, (double Price, double Size)[] asks)
+    {
+        var dom = new DOMQuote(id, DateTime.UtcNow);
+        dom.Bids.AddRange(bids.Select((b, i) => new Level2Quote(QuotePriceType.Bid, id, "b" + i, b.Price, b.Size, DateTime.UtcNow)));
+        dom.Asks.AddRange(asks.Select((a, i) => new Level2Quote(QuotePriceType.Ask, id, "a" + i, a.Price, a.Size, DateTime.UtcNow)));
+        this.PushMessage(dom);
+    }
+
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+    {
+        lock (this.Placed)
+            this.Placed.Add(parameters);
+        string id = "D" + Interlocked.Increment(ref this.lastId);
+        this.PushMessage(new MessageOpenOrder(parameters.SymbolId)
+        {
+            OrderId = id, AccountId = parameters.AccountId, OrderTypeId = parameters.OrderTypeId, Side = parameters.Side, TotalQuantity = parameters.Quantity,
+            Price = parameters.Price, TriggerPrice = parameters.TriggerPrice, TimeInForce = TimeInForce.GTC, Status = OrderStatus.Opened, LastUpdateTime = DateTime.UtcNow
+        });
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, id);
+    }
+
+    public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+    {
+        lock (this.Cancelled)
+            this.Cancelled.Add(parameters.OrderId);
+        this.PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+    }
+}
+
+public class DomControlTests
+{
+    /// <summary>The panel's side of the ladder (ScalperLikePanelBase in the program): one lot of the order type asked,
+    /// sent through the core.</summary>
+    private sealed class OrderParameters : IGetOrderParameters
+    {
+        public Symbol Symbol;
+        public Account Account;
+
+        public string SendingSource => "DOM test";
+
+        public PlaceOrderRequestParameters CurrentPlaceOrderParameters(OrderType orderType = null)
+            => new() { Symbol = this.Symbol, Account = this.Account, Quantity = 1, OrderTypeId = orderType?.Id, TimeInForce = TimeInForce.GTC };
+
+        public void ChartVisualTrading(IOrder parentOrder, ChartTradingOperation tradingOperation, ChartTradingOperationValues tradingOperationValues = null) { }
+
+        public bool TryPlaceOrder(OrderRequestParameters requestParameters, Action onSuccessCallback = null)
+            => Core.Instance.PlaceOrder((PlaceOrderRequestParameters)requestParameters).Status == TradingOperationResultStatus.Success;
+    }
+
+    private static readonly Lazy<Connection> connection = new(() =>
+    {
+        _ = TestMarket.Connection;
+        var result = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "DOM control", VendorName = DomControlTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        result.Connect();
+        return result;
+    });
+
+    /// <summary>The fonts the renderers take (Resources.Initialize can't build them: the font family is a hidden name).</summary>
+    private static void InstallFonts()
+    {
+        var fonts = Resources.Fonts ?? (Fonts)System.Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(typeof(Fonts));
+        foreach (var field in typeof(Fonts).GetFields(BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance))
+            if (field.GetValue(fonts) == null && field.FieldType == typeof(Font))
+                field.SetValue(fonts, new Font(FontFamily.GenericSansSerif, 9f));
+            else if (field.GetValue(fonts) == null && field.FieldType == typeof(FontFamily))
+                field.SetValue(fonts, FontFamily.GenericSansSerif);
+        typeof(Resources).GetProperty(nameof(Resources.Fonts))!.SetValue(null, fonts);
+    }
+
+    private static T Field<T>(object o, string name)
+    {
+        for (var type = o.GetType(); type != null; type = type.BaseType)
+            if (type.GetField(name, BindingFlags.NonPublic | BindingFlags.Instance) is { } field)
+                return (T)field.GetValue(o);
+        throw new MissingFieldException(name);
+    }
+
+    private static void Click(DOMControl control, NativeMouseButtons button, Point point)
+    {
+        var args = new ScalperMouseNativeEventArgs(new NativeMouseEventArgs(button, 1, point.X, point.Y, 0));
+        typeof(ScalperControlBase).GetMethod("ProcessMouseMove", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [args]);
+        typeof(ScalperControlBase).GetMethod("OnMouseClick", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [args]);
+    }
+
+    // The DOM ladder opens on the vendor's symbol and shows the book's rows (bid sizes in the bid column, ask sizes in
+    // the ask column); a click on a bid size cell places a buy limit order at that row's price through the core, the buy
+    // column then shows the working order at that price (it was keyed by NaN: the core's rounding to a NaN custom tick
+    // size, which the ladder passes when it has none, gave NaN), and a right click on it there cancels it.
+    [Fact]
+    public void Dom_control_shows_the_books_sizes_and_a_click_on_a_bid_size_places_a_buy_limit_there()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMC" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        Headless.InstallApplication();
+        InstallFonts();
+        var parameters = new OrderParameters { Symbol = symbol, Account = account };
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), parameters, null);
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+
+        var bids = Field<ScalperColumnRendererBase>(control, "bidSizeRenderer");
+        var asks = Field<ScalperColumnRendererBase>(control, "askSizeRenderer");
+        var row = model.Items.ToDictionary(i => i.Price);
+        Assert.Equal(("3", "7", null), (bids.GetCellText(row[99.5]), bids.GetCellText(row[99]), bids.GetCellText(row[100])));
+        Assert.Equal(("2", "4", null), (asks.GetCellText(row[100]), asks.GetCellText(row[100.5]), asks.GetCellText(row[99.5])));
+
+        Click(control, NativeMouseButtons.Left, new Point(bids.Rectangle.X + 3, model.PriceToPixel(bids.Rectangle.Top, 99) + 3));
+
+        var placed = Assert.Single(vendor.Placed, p => p.SymbolId == id);
+        Assert.Equal((Side.Buy, 99d, OrderType.Limit), (placed.Side, placed.Price, placed.OrderTypeId));
+        var buyColumn = Field<IShowInSpread>(control, "bestBidRenderer");
+        Assert.True(SpinWait.SpinUntil(() => buyColumn.GetTradeObjectsPrices().Contains(99), 5000));
+
+        // a right click on the order in the buy column cancels it through the core
+        var buy = (ScalperColumnRendererBase)buyColumn;
+        var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
+        Click(control, NativeMouseButtons.Right, new Point(buy.Rectangle.X + 3, model.PriceToPixel(buy.Rectangle.Top, 99) + 3));
+        Assert.Contains(order.Id, vendor.Cancelled);
+        Assert.True(SpinWait.SpinUntil(() => !buyColumn.GetTradeObjectsPrices().Contains(99), 5000));
+    }
+}
