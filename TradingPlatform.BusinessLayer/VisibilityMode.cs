@@ -94,4 +94,8 @@ public enum VisibilityMode
     // own); settings kept and reachable from scripts, not shown
     ShowAsChildren = OnlyChildRow,
     ScriptMode = HiddenInGUI,
+    // 046's scalper-like panels and market depth columns (h/mdcontrol): settings kept in the panel's state, not shown
+    // (reset with it); force-hidden column settings
+    HiddenWithReset = 70,
+    ForcedHide,
 }

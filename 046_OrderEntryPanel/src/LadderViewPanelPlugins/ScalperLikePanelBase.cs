@@ -1,4 +1,5 @@
 using System;
+using TradingPlatform.BusinessLayer.Utils; // mdcontrol: IsNanOrDefault
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
@@ -6,7 +7,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
-using TradingPlatform.PresentationLayer.Plugins.Resources;
+// using TradingPlatform.PresentationLayer.Plugins.Resources; -- mdcontrol: Resources is a class in 007 (its Fonts are reached as Fonts)
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking;
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking.EventArgs;
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Scopes;
@@ -871,7 +872,7 @@ namespace LadderViewPanelPlugins
 
             ReinitializeGridStructure();
             // The splitter sits in column 1 and stays hidden until Time and Sales is shown.
-            verticalSplitter = Window.CreateSplitterControl();
+            verticalSplitter = Window.CreateSplitterControl(NativeSplitterType.Column);
             verticalSplitter.Layout.Column = 1;
             verticalSplitter.Layout.Margin = new NativeThickness(0, 0, 0, 0);
             verticalSplitter.Layout.Visible = false;
@@ -891,7 +892,7 @@ namespace LadderViewPanelPlugins
                 Width = 20,
                 Height = 20,
                 Glyph = "\uE903",
-                GlyphFont = Fonts.IconsFont16,
+                GlyphFont = Resources.Fonts.IconsFont16,
                 Mode = ToolBarRendererImageButtonItemMode.Toggle,
                 HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Center,
                 Padding = 5
@@ -905,7 +906,7 @@ namespace LadderViewPanelPlugins
                 Width = 20,
                 Height = 20,
                 Glyph = "\uE971",
-                GlyphFont = Fonts.IconsFont16,
+                GlyphFont = Resources.Fonts.IconsFont16,
                 Mode = ToolBarRendererImageButtonItemMode.Toggle,
                 HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Center,
                 Padding = 5
@@ -918,7 +919,7 @@ namespace LadderViewPanelPlugins
                 Width = 20,
                 Height = 20,
                 Glyph = "\uE962",
-                GlyphFont = Fonts.IconsFont16,
+                GlyphFont = Resources.Fonts.IconsFont16,
                 Mode = ToolBarRendererImageButtonItemMode.Toggle,
                 HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Center,
                 Padding = 5
@@ -933,7 +934,7 @@ namespace LadderViewPanelPlugins
                 Width = 20,
                 Height = 20,
                 Glyph = "\uE98E",
-                GlyphFont = Fonts.IconsFont16,
+                GlyphFont = Resources.Fonts.IconsFont16,
                 Mode = ToolBarRendererImageButtonItemMode.Toggle,
                 HorizontalAligment = ToolBarRendererBaseItemHorizontalAligment.Center,
                 Padding = 5
@@ -1249,8 +1250,8 @@ namespace LadderViewPanelPlugins
             {
                 // Only digit keys from the main row or the number pad are forwarded to the visible
                 // order entry, for quantity entry.
-                if ((ev.Key >= NativeKeys.NUM_0 && ev.Key <= NativeKeys.NUM_9) ||
-                    (ev.Key >= NativeKeys.NUM_0_P && ev.Key <= NativeKeys.NUM_9_P))
+                if ((ev.Key >= NativeKey.D0 && ev.Key <= NativeKey.D9) ||
+                    (ev.Key >= NativeKey.NumPad0 && ev.Key <= NativeKey.NumPad9))
                 {
                     oePlugin.OnKeyDown(ev);
                 }
