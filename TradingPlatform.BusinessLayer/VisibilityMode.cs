@@ -101,4 +101,5 @@ public enum VisibilityMode
     // the DOM ladder's settings (h/domcontrol): a split column's switch shown or hidden by the split setting
     ForceShow = Visible,
     ForceHide = HiddenInGUI,
+    OnlyTemplate = HiddenInGUI, // 046's DOM trader panel (h/domcontrol): kept in templates, not shown
 }

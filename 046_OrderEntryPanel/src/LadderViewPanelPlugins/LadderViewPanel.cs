@@ -1034,18 +1034,18 @@ namespace LadderViewPanelPlugins
             settings.ApplyVisualGroup(tsGroup, "ShowTS");
             // table
             if ((settings.GetItemByPath("tsSettings") as SettingItemGroup) is SettingItemGroup tsSettings)
-                foreach (var itm in tsSettings.Value.Where(i => i.Name != "Table"))
+                foreach (var itm in ((IList<SettingItem>)tsSettings.Value).Where(i => i.Name != "Table"))
                     settings.ApplyVisualGroup(tsGroup, "tsSettings", itm.Name);
             // table columns
             if ((settings.GetItemByPath("tsSettings", "Table") as SettingItemGroup) is SettingItemGroup tsTable)
-                foreach (var itm in tsTable.Value.Where(i => i.Name != "Columns"))
+                foreach (var itm in ((IList<SettingItem>)tsTable.Value).Where(i => i.Name != "Columns"))
                     settings.ApplyVisualGroup(tsGroup, "tsSettings", "Table", itm.Name);
             // table columns
             if ((settings.GetItemByPath("tsSettings", "Table", "Columns") as SettingItemGroup) is SettingItemGroup tsTableColumns)
-                foreach (var itm in tsTableColumns.Value.Where(i => i.VisibilityMode != VisibilityMode.OnlyTemplate))
+                foreach (var itm in ((IList<SettingItem>)tsTableColumns.Value).Where(i => i.VisibilityMode != VisibilityMode.OnlyTemplate))
                 {
                     var tmsTableColumnNameVGrp = new SettingItemVisualGroup(loc._(itm.Name), parent: tsGroup);
-                    foreach (var f in itm.Value)
+                    foreach (var f in (IList<SettingItem>)itm.Value)
                         settings.ApplyVisualGroup(tmsTableColumnNameVGrp, "tsSettings", "Table", "Columns", itm.Name, f.Name);
                 }
 
@@ -1382,7 +1382,7 @@ namespace LadderViewPanelPlugins
 
             // The first call only records the current zone, because there is nothing yet to
             // compare against.
-            if (this.previousTimeZone.IsEmpty)
+            if (this.previousTimeZone == null || this.previousTimeZone.IsEmpty)
                 this.previousTimeZone = this.ladder.CurrentTimeZone;
 
             // A change of time zone shifts session boundaries. Volume analysis columns are
@@ -1420,10 +1420,10 @@ namespace LadderViewPanelPlugins
 
             // The step decides both the increment and the number of decimals, so the edit box can
             // only produce multiples of the step.
-            var qntSi = new SettingItemDouble("qnt", (double)(this.OeQuantity * multiplier))
+            var qntSi = new SettingItemDouble("qnt", (double)(this.OeQuantity * (double)multiplier))
             {
-                Minimum = (double)(this.CurrentSymbol.MinLot * multiplier),
-                Maximum = (double)(this.CurrentSymbol.MaxLot * multiplier),
+                Minimum = (double)(this.CurrentSymbol.MinLot * (double)multiplier),
+                Maximum = (double)(this.CurrentSymbol.MaxLot * (double)multiplier),
                 Increment = step,
                 DecimalPlaces = CoreMath.GetValuePrecision((decimal)step),
                 UseTradingNumeric = true

@@ -7,6 +7,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
     {
        NoCentering,
        AutoCentering,
-       KeepInView
+       KeepInView,
+       // 046's DOM trader panel (h/domcontrol) names the modes so
+       NoCenter = NoCentering,
+       AutoCenter = AutoCentering,
+       KeepCenterInView = KeepInView
     }
 }

@@ -8,7 +8,7 @@ using TradingPlatform.PresentationLayer.Plugins;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
 {
-    public class ToolBarRenderer : BackgroundRenderer
+    public partial class ToolBarRenderer : BackgroundRenderer
     {
         private readonly INativeWindow _native;
         private const int TOOLBAR_ARROW_ITEM_SIZE = 24;

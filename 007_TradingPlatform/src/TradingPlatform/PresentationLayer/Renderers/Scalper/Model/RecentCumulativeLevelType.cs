@@ -13,6 +13,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         /// </summary>
         Last = 1,
         Ask = 2,
-        Bid = 4
+        Bid = 4,
+        // 046's DOM trader panel (h/domcontrol): the recent bid and ask columns together
+        MaxRecentAskBidCumulative = Ask | Bid
     }
 }

@@ -16,6 +16,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView.Renderers.Posit
         [Description("Display when position")]
         DisplayWhenPosition,
         [Description("Hide")]
-        Hide
+        Hide,
+        // 046's DOM trader panel (h/domcontrol): never shown
+        Never = Hide
     }
 }

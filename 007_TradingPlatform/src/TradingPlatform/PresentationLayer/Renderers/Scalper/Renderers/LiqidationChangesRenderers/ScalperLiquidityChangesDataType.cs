@@ -12,6 +12,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.Liqidati
         /// </summary>
         BidAsk,
         Bid,
-        Ask    
+        Ask,
+        // 046's DOM trader panel (h/domcontrol): the book changes of both sides
+        Size = BidAsk
     }
 }
