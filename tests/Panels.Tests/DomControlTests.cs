@@ -166,4 +166,61 @@ public class DomControlTests
         Assert.Contains(order.Id, vendor.Cancelled);
         Assert.True(SpinWait.SpinUntil(() => !buyColumn.GetTradeObjectsPrices().Contains(99), 5000));
     }
+
+    // The DOM trader panel (046's LadderViewPanel), opened through its PluginInfo on the vendor's symbol, shows the book's
+    // sizes in its DOM ladder; with its embedded order entry (as the host gives it), a click on an ask size cell places a
+    // sell limit there through the order entry and the core.
+    [Fact]
+    public void Dom_trader_panel_opens_on_a_symbol_shows_the_book_and_a_click_on_an_ask_size_sells_there()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMP" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        Headless.InstallApplication();
+        InstallFonts();
+        // the panel's info asks for a browser window; the ladder base lays out its caption renderer, which the window makes
+        // for panels without one (a headless window has no browser): asked so here
+        var info = PanelTests.FindPanels()["LadderViewPanel"];
+        info.WindowParameters.BrowserUsageType = BrowserUsageType.None;
+        var panel = Assert.IsType<LadderViewPanelPlugins.LadderViewPanel>(info.CreatePlugin());
+        panel.Window = DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>();
+        panel.Initialize();
+        panel.Populate(null);
+        panel.CurrentAccount = account;
+        panel.CurrentSymbol = symbol;
+        try
+        {
+            var control = Field<DOMControl>(panel, "ladder");
+            var model = Field<DOMDataModelBase>(control, "dataModel");
+            lock (model.ObjectSynchronizer)
+                model.RecalculateItems();
+            var asks = Field<ScalperColumnRendererBase>(control, "askSizeRenderer");
+            var row = model.Items.ToDictionary(i => i.Price);
+            Assert.Equal(("2", "4"), (asks.GetCellText(row[100]), asks.GetCellText(row[100.5])));
+
+            var entry = PanelTests.Open<OrderEntryPanel.EmbeddedOrderEntryPanel>("EmbeddedOrderEntry");
+            entry.PluginState = PluginState.Populated;
+            entry.CurrentSymbol = symbol;
+            entry.CurrentAccount = account;
+            entry.OnAsyncTimer();
+            var oe = (OrderEntryPanel.ViewModels.EmbeddedOrderEntryViewModel)typeof(OrderEntryPanel.OrderEntry<OrderEntryPanel.ViewModels.EmbeddedOrderEntryViewModel, OrderEntryPanel.Views.EmbeddedOrderEntryView>)
+                .GetField("ViewModel", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(entry)!;
+            oe.AdditionalParameters.GetItemByName("Quantity").Value = 1d;
+            typeof(LadderViewPanelPlugins.ScalperLikePanelBase).GetMethod("EmbedOe", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, [entry]);
+
+            Click(control, NativeMouseButtons.Left, new Point(asks.Rectangle.X + 3, model.PriceToPixel(asks.Rectangle.Top, 100.5) + 3));
+
+            Assert.True(SpinWait.SpinUntil(() => vendor.Placed.Any(p => p.SymbolId == id), 5000));
+            var placed = vendor.Placed.Single(p => p.SymbolId == id);
+            Assert.Equal((Side.Sell, 100.5, OrderType.Limit), (placed.Side, placed.Price, placed.OrderTypeId));
+            entry.Dispose();
+        }
+        finally
+        {
+            panel.Dispose();
+        }
+    }
 }
