@@ -55,9 +55,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
     /// <summary>The volumes traded at each price since a reset, by side: the repository's 난냛 (h/volprofile) under the
     /// names the DOM model and controls call.</summary>
-    internal class RecentCumulativeLevelsCache : 난.난냛
-    /// <summary>The volumes traded at each price since the symbol was set (or the cache reset), split by aggressor side.</summary>
-    internal partial class RecentCumulativeLevelsCache : SymbolCacheBase
+    internal partial class RecentCumulativeLevelsCache : 난.난냛
     {
         public RecentCumulativeLevelsCache(DOMDataModelBase model, DeltaCalculationTypeWithDefault deltaCalculation)
             : base(model, deltaCalculation)
@@ -84,9 +82,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
     /// <summary>The size changes of each book level: the repository's LiquidityChangesCalculator (h/volprofile) under the
     /// names the DOM model calls.</summary>
-    internal class LiquidityChangesCache : 난.LiquidityChangesCalculator
-    /// <summary>The size added to and taken from each book level since the symbol was set, from the rows the model builds.</summary>
-    internal partial class LiquidityChangesCache : SymbolCacheBase
+    internal partial class LiquidityChangesCache : 난.LiquidityChangesCalculator
     {
         public LiquidityChangesCache(DOMDataModelBase model)
             : base(model)
