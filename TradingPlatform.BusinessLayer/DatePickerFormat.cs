@@ -14,4 +14,6 @@ public enum DatePickerFormat
     Time = ShortTime,
     /// <summary>A date and time (the forward curve's expiry date picker, h/fwd).</summary>
     UTC = DateAndTime,
+    /// <summary>A date and time with seconds (the VWAP drawing's range pickers, h/vwap).</summary>
+    DateTimeLong = DateAndTimeSeconds,
 }

@@ -32,4 +32,5 @@ public enum SettingItemValueChangingBehavior
     RequireApplyingForExecution = WithConfirmation, // the DOM surface's depth alerts: applied when the user confirms (h/domsurface)
     ByEndEditWithCaptionChanging = OnLostFocus, // the DOM ladder model (h/scalper): applied when editing ends
     RefreshInterface = 500, // 046's screener (h/screener): the auto-scan switch, whose change redraws the settings it shows or hides
+    InvokeAnyway = Immediately, // the VWAP drawing's range pickers (h/vwap): applied as soon as picked
 }

@@ -6,7 +6,7 @@ namespace ChartTools {
     /// LeftRange to RightRange time interval; it keeps its own VWAP renderer settings and data
     /// cache and owns both, disposing them with itself.
     /// </summary>
-    internal class CustomVwapDataCacheTool : TradingPlatform.PresentationLayer.Renderers.Chart.DataCacheTool
+    internal partial class CustomVwapDataCacheTool : TradingPlatform.PresentationLayer.Renderers.Chart.DataCacheTool
     {
         private TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder.VwapRendererSettings vwapSettings;
 

@@ -8,6 +8,7 @@ namespace DrawingTools
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers.Chart;
     using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
+    using TradingPlatform.PresentationLayer.Plugins.VWAPRenderer.Renderer;
 
     internal class VwapToolView : ToolView
     {
@@ -16,8 +17,8 @@ namespace DrawingTools
         private const string LoadingText = "Loading...";
 
         private int leftPointIndex;
-        private DrawingHelpers.VwapRenderer vwapRenderer;
-        private VwapDataCacheTool vwapTool;
+        private VwapDataRenderer vwapRenderer;
+        private ChartTools.CustomVwapDataCacheTool vwapTool;
 
         private Pen borderPen;
         private SolidBrush loadingTextBrush;
@@ -54,8 +55,8 @@ namespace DrawingTools
         public VwapToolView(DataCacheTool tool)
             : base(tool)
         {
-            this.vwapTool = tool as VwapDataCacheTool;
-            this.vwapRenderer = new DrawingHelpers.VwapRenderer(this.vwapTool.VWAPSettings);
+            this.vwapTool = tool as ChartTools.CustomVwapDataCacheTool;
+            this.vwapRenderer = new VwapDataRenderer(this.vwapTool.VWAPSettings);
             this.loadingTextFormat = new StringFormat
             {
                 Alignment = StringAlignment.Center,
@@ -158,7 +159,7 @@ namespace DrawingTools
                         }
                     }
 
-                    var rightRange = this.vwapTool.RightRange.FloorTo(series.CashItem.historicalData.Aggregation.GetPeriod);
+                    var rightRange = this.vwapTool.RightRange.FloorTo(series.CashItem.historicalData.Aggregation.GetPeriod.Duration);
                     this.vwapTool.Points[rightPointIndex][0] = rightRange.Ticks + aggregation.GetPeriod.Ticks / 2;
 
                     // A right edge at or past the current time leaves ToTime unset, so the request
@@ -295,7 +296,7 @@ namespace DrawingTools
                                 // Each enabled deviation gives one offset, which is applied both
                                 // above and below the last VWAP value.
                                 var offset = deviation.Calculate(this.vwapTool.VwapDataCache.LastVwapItem);
-                                var planePriceUp = DrawingHelpers.VwapMath.GetDeviationPrice(this.vwapTool.VwapDataCache.LastVwapItem, offset);
+                                var planePriceUp = 난.난낣.낿(this.vwapTool.VwapDataCache.LastVwapItem, offset);
                                 var pUp = this.CreatePricePointer(planePriceUp, series, param.Symbol, deviation.LineBrush, alignment);
 
                                 if (pUp.priceValue > ww.FminFloatY && pUp.priceValue < ww.FmaxFloatY)
@@ -303,7 +304,7 @@ namespace DrawingTools
                                     param.DrawPointers.Add(pUp);
                                 }
 
-                                var planePriceDown = DrawingHelpers.VwapMath.GetDeviationPrice(this.vwapTool.VwapDataCache.LastVwapItem, -offset);
+                                var planePriceDown = 난.난낣.낿(this.vwapTool.VwapDataCache.LastVwapItem, -offset);
                                 var pDown = this.CreatePricePointer(planePriceDown, series, param.Symbol, deviation.LineBrush, alignment);
 
                                 if (pDown.priceValue > ww.FminFloatY && pDown.priceValue < ww.FmaxFloatY)

@@ -55,7 +55,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum VwapDrawingMode
     {
         PriceLine,
-        FillSpace
+        FillSpace,
+        // the VWAP line renderer's and the VWAP drawing's names (h/vwap): one colour, or coloured by direction
+        OneColor = PriceLine,
+        Colors = FillSpace
     }
 }
 

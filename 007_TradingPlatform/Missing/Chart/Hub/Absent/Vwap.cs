@@ -1,7 +1,7 @@
-// Absent from the repository: the VWAP renderer's loader, line drawer, data extender, forward-extension drawer, its
-// deviation bands and price calculator, written from ChartVwapRenderer and VwapRendererSettings. The loader is the
-// repository's VwapVolumeAnalysisInstanceManager (PluginHelpers) under the renderer's names; a deviation band is the
-// settings' STD band.
+// Absent from the repository: the VWAP renderer's data extender, its deviation bands and price calculator, written
+// from ChartVwapRenderer and VwapRendererSettings; a deviation band is the settings' STD band. (h/vwap, wave 4: the
+// loader, line drawer and forward-extension drawer once written here are gone: the renderer now uses the repository's
+// VwapDataRenderer and 너.VwapForwardExtensions, and the data cache 난.난넌 in Missing/Vwap.)
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -13,151 +13,15 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
-    /// <summary>Loads the VWAP history and follows its new and updated items (the repository's VWAP instance manager).</summary>
-    internal sealed class VwapLoader : VwapVolumeAnalysisInstanceManager
-    {
-        private readonly List<Action> loadedActions = new();
-        private readonly List<Action<IVwapHistoryItem>> loadedItemActions = new();
-
-        public VwapLoader() => this.Loaded += this.OnLoaded;
-
-        private void OnLoaded()
-        {
-            foreach (var action in this.loadedActions.ToArray())
-                action();
-            foreach (var action in this.loadedItemActions.ToArray())
-                action(this.LastVwapItem);
-        }
-
-        public void AddOnLoadSuccessCallback(Action callback) => this.loadedActions.Add(callback);
-        public void RemoveOnLoadSuccessCallback(Action callback) => this.loadedActions.Remove(callback);
-        public void AddOnLoadSuccessCallback(Action<IVwapHistoryItem> callback) => this.loadedItemActions.Add(callback);
-        public void RemoveOnLoadSuccessCallback(Action<IVwapHistoryItem> callback) => this.loadedItemActions.Remove(callback);
-
-        /// <summary>An item of the loaded VWAP changed or a new one came (the argument is the latest item).</summary>
-        public void AddOnItemUpdatedCallback(Action<IVwapHistoryItem> callback)
-        {
-            this.VwapItemUpdated += callback;
-            this.NewVwapItem += callback;
-        }
-
-        public void RemoveOnItemUpdatedCallback(Action<IVwapHistoryItem> callback)
-        {
-            this.VwapItemUpdated -= callback;
-            this.NewVwapItem -= callback;
-        }
-
-        public void LoadData(HistoryRequestParameters parameters) => this.Load(parameters);
-
-        public void ClearData() => this.Reset();
-    }
-
-    /// <summary>A horizontal line that carries a VWAP (or band) value to the right of its range.</summary>
-    internal sealed class VwapExtensionLine
-    {
-        public double Price;
-        public long FromTicks;
-        /// <summary>long.MaxValue: to the right edge.</summary>
-        public long ToTicks = long.MaxValue;
-        public Pen Pen;
-    }
-
-    /// <summary>
-    /// Builds the forward extensions: the last values of the latest finished VWAP ranges (and of the bands that ask
-    /// for it) carried to the right, up to the first later bar whose range touches them where the settings say so.
-    /// </summary>
-    internal sealed class VwapForwardExtensionDrawer : IDisposable
-    {
-        private readonly VwapLoader loader;
-        private readonly VwapRendererSettings settings;
-        private volatile IReadOnlyList<VwapExtensionLine> lines = Array.Empty<VwapExtensionLine>();
-
-        public event Action ExtendIsComplete;
-
-        public VwapForwardExtensionDrawer(VwapLoader loader, VwapRendererSettings settings)
-        {
-            this.loader = loader;
-            this.settings = settings;
-        }
-
-        public IReadOnlyList<VwapExtensionLine> Lines => this.lines;
-
-        public void ExtendToForward(HistoricalData mainHistory, ISessionsContainer sessions)
-        {
-            var vwap = this.loader.HistoricalData;
-            var result = new List<VwapExtensionLine>();
-            if (this.loader.IsLoadedSuccessfully && vwap != null && vwap.Count > 0)
-            {
-                // The last item of every range, newest range first; the newest range is still running.
-                var lastOfRange = new List<IVwapHistoryItem>();
-                for (int i = vwap.Count - 1; i >= 0; i--)
-                {
-                    if (vwap[i, SeekOriginHistory.Begin] is IVwapHistoryItem item && (lastOfRange.Count == 0 || lastOfRange[^1].RangeIndex != item.RangeIndex))
-                        lastOfRange.Add(item);
-                }
-
-                int count = Math.Max(this.settings.ShowVwapForwardExtension ? this.settings.VwapForwardExtensions : 0,
-                    this.settings.ShowDeviationsForwardExtensions ? this.settings.STDForwardExtensions : 0);
-                foreach (var item in lastOfRange.Skip(1).Take(Math.Max(0, count)))
-                {
-                    long from = item.TicksLeft;
-                    if (this.settings.ShowVwapForwardExtension)
-                        result.Add(this.Line(item.Value, from, this.settings.VwapForwardExtensionLinePen, mainHistory));
-                    if (this.settings.ShowDeviationsForwardExtensions)
-                    {
-                        foreach (var deviation in this.settings.EnabledDeviations.Where(d => d.ShowForwardExtensions))
-                        {
-                            double offset = deviation.DeviationValueFunc(item);
-                            result.Add(this.Line(VwapPriceCalculator.CalculateVwapPriceLine(item, offset), from, deviation.ForwardExtensionsPen, mainHistory));
-                            result.Add(this.Line(VwapPriceCalculator.CalculateVwapPriceLine(item, -offset), from, deviation.ForwardExtensionsPen, mainHistory));
-                        }
-                    }
-                }
-            }
-
-            this.lines = result;
-            this.ExtendIsComplete?.Invoke();
-        }
-
-        private VwapExtensionLine Line(double price, long from, Pen pen, HistoricalData mainHistory)
-        {
-            var line = new VwapExtensionLine { Price = price, FromTicks = from, Pen = pen };
-            if (this.settings.ExtendUntilIntersections && mainHistory != null)
-            {
-                for (int i = 0; i < mainHistory.Count; i++)
-                {
-                    var bar = mainHistory[i, SeekOriginHistory.Begin];
-                    // A bar of the range's own time does not end its line; the next bars that reach the price do.
-                    if (bar.TicksLeft <= from)
-                        continue;
-                    if (bar[PriceType.Low] <= price && bar[PriceType.High] >= price)
-                    {
-                        line.ToTicks = bar.TicksLeft;
-                        break;
-                    }
-                }
-            }
-            return line;
-        }
-
-        public void Clear()
-        {
-            this.lines = Array.Empty<VwapExtensionLine>();
-            this.ExtendIsComplete?.Invoke();
-        }
-
-        public void Dispose() => this.lines = Array.Empty<VwapExtensionLine>();
-    }
-
     /// <summary>Carries the loaded VWAP over the chart's bars: each bar of the main history gets the VWAP value at its time, within the active sessions.</summary>
     internal sealed class VwapDataExtender
     {
-        private readonly VwapLoader loader;
+        private readonly 난.난넌 loader;
         private readonly VwapRendererSettings settings;
         private HistoricalData lastHistory;
         private ISessionsContainer lastSessions;
 
-        public VwapDataExtender(VwapLoader loader, VwapRendererSettings settings)
+        public VwapDataExtender(난.난넌 loader, VwapRendererSettings settings)
         {
             this.loader = loader;
             this.settings = settings;
@@ -196,128 +60,34 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         }
     }
 
-    /// <summary>Draws the VWAP line (coloured by its direction), its deviation bands and forward extensions over the visible time range.</summary>
-    internal sealed class VwapLineDrawer : IDisposable
-    {
-        private readonly VwapRendererSettings settings;
-        private IReadOnlyList<VwapExtensionLine> extensions = Array.Empty<VwapExtensionLine>();
-
-        public VwapLineDrawer(VwapRendererSettings settings) => this.settings = settings;
-
-        public double MinRendererValue { get; private set; } = double.MaxValue;
-        public double MaxRendererValue { get; private set; } = double.MinValue;
-
-        /// <summary>The index of the item that holds the time (the last one that starts at or before it; 0 before the first).</summary>
-        public static int GetIndex(DateTime time, HistoricalData data, SeekOriginHistory origin)
-        {
-            int lo = 0, hi = data.Count - 1, found = 0;
-            while (lo <= hi)
-            {
-                int mid = (lo + hi) / 2;
-                if (data[mid, SeekOriginHistory.Begin].TimeLeft <= time)
-                {
-                    found = mid;
-                    lo = mid + 1;
-                }
-                else
-                    hi = mid - 1;
-            }
-            return origin == SeekOriginHistory.Begin ? found : data.Count - 1 - found;
-        }
-
-        public void UpdateForwardExtension(VwapForwardExtensionDrawer drawer) => this.extensions = drawer.Lines;
-
-        public void Draw(Graphics gr, ChartWindow window, DateTime fromTime, DateTime toTime, VwapLoader loader, ChartSeriesDataConverter converter, int barsWidth, ISessionsContainer CurrentSessionContainer = null)
-        {
-            this.MinRendererValue = double.MaxValue;
-            this.MaxRendererValue = double.MinValue;
-            var data = loader?.HistoricalData;
-            var points = window?.PointsConverter;
-            if (data == null || data.Count == 0 || points == null)
-                return;
-
-            int first = GetIndex(fromTime, data, SeekOriginHistory.Begin);
-            int last = GetIndex(toTime, data, SeekOriginHistory.Begin);
-            var deviations = this.settings.ShowStandardDeviation ? this.settings.EnabledDeviations : new List<Deviation>();
-            IVwapHistoryItem previous = null;
-            for (int i = first; i <= last && i < data.Count; i++)
-            {
-                if (data[i, SeekOriginHistory.Begin] is not IVwapHistoryItem item || double.IsNaN(item.Value))
-                    continue;
-                if (CurrentSessionContainer != null && !CurrentSessionContainer.ContainsDate(item.TimeLeft))
-                {
-                    previous = null;
-                    continue;
-                }
-
-                this.Track(item.Value);
-                if (previous != null && previous.RangeIndex == item.RangeIndex)
-                {
-                    var pen = item.Direction == VwapDirection.Up ? this.settings.VwapPositiveLinePen
-                        : item.Direction == VwapDirection.Down ? this.settings.VwapNegativeLinePen
-                        : this.settings.VwapLinePen;
-                    this.Segment(gr, points, converter, pen ?? this.settings.VwapLinePen, previous.TicksLeft, previous.Value, item.TicksLeft, item.Value);
-                    foreach (var deviation in deviations)
-                    {
-                        double p = deviation.DeviationValueFunc(previous), c = deviation.DeviationValueFunc(item);
-                        this.Segment(gr, points, converter, deviation.LinePen, previous.TicksLeft, previous.Value + p, item.TicksLeft, item.Value + c);
-                        this.Segment(gr, points, converter, deviation.LinePen, previous.TicksLeft, previous.Value - p, item.TicksLeft, item.Value - c);
-                        this.Track(item.Value + c);
-                        this.Track(item.Value - c);
-                    }
-                }
-                previous = item;
-            }
-
-            var rect = window.ClientRectangle;
-            foreach (var line in this.extensions)
-            {
-                if (line.Pen == null)
-                    continue;
-                float y = (float)points.GetScreenY(converter?.Calculate(line.Price) ?? line.Price);
-                float x1 = Math.Max(rect.Left, (float)points.GetScreenX(line.FromTicks, null));
-                float x2 = line.ToTicks == long.MaxValue ? rect.Right : Math.Min(rect.Right, (float)points.GetScreenX(line.ToTicks, null));
-                if (x2 > x1)
-                    gr.DrawLine(line.Pen, x1, y, x2, y);
-            }
-        }
-
-        private void Track(double value)
-        {
-            this.MinRendererValue = Math.Min(this.MinRendererValue, value);
-            this.MaxRendererValue = Math.Max(this.MaxRendererValue, value);
-        }
-
-        private void Segment(Graphics gr, IPointsConverter points, ChartSeriesDataConverter converter, Pen pen, long t1, double v1, long t2, double v2)
-        {
-            if (pen == null)
-                return;
-            gr.DrawLine(pen,
-                (float)points.GetScreenX(t1, null), (float)points.GetScreenY(converter?.Calculate(v1) ?? v1),
-                (float)points.GetScreenX(t2, null), (float)points.GetScreenY(converter?.Calculate(v2) ?? v2));
-        }
-
-        public void Dispose() => this.extensions = Array.Empty<VwapExtensionLine>();
-    }
-
     /// <summary>The price of a VWAP band: the VWAP value moved by the band's offset.</summary>
     internal static class VwapPriceCalculator
     {
-        public static double CalculateVwapPriceLine(IVwapHistoryItem item, double deviationValue) => item.Value + deviationValue;
+        public static double CalculateVwapPriceLine(IVwapHistoryItem item, double deviationValue) => 난.난낣.낿(item, deviationValue);
     }
 }
 
-namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder
+// h/vwap (wave 4): the band is the type the forward extensions name 냣.냣냀 (the settings' name Deviation is joined to it
+// in Missing/Vwap/VwapJoins.cs).
+namespace 냣
 {
+    using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder;
+
     /// <summary>A deviation band of the VWAP: the settings' STD band, with the offset it gives at an item.</summary>
-    internal sealed class Deviation : STD
+    internal sealed class 냣냀 : STD
     {
-        public Deviation(int id, double value) : base(id, value)
+        public 냣냀(int id, double value) : base(id, value)
         {
         }
 
         /// <summary>The band's distance from the VWAP at the item (coefficient or percent, as set).</summary>
         public double DeviationValueFunc(IVwapHistoryItem item) => this.CalculateCurrentValue(item);
+
+        /// <summary>The band's distance from the VWAP at the item (the line renderer's and the VWAP drawing's name).</summary>
+        public double Calculate(IVwapHistoryItem item) => this.CalculateCurrentValue(item);
+
+        /// <summary>The band's distance from the VWAP at the item (the forward extensions' and alerts' name).</summary>
+        public double 낿(IVwapHistoryItem item) => this.CalculateCurrentValue(item);
 
         /// <summary>Back to the band's defaults (its label kept).</summary>
         public void SetDefaultValues() => this.ResetParameters();

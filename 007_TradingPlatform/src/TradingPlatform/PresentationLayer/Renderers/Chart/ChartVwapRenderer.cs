@@ -11,6 +11,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
     using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnalysis;
     using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder;
+    using TradingPlatform.PresentationLayer.Plugins.VWAPRenderer.Renderer;
 
     /// <summary>
     /// Represents a renderer for displaying VWAP (Volume-Weighted Average Price) on a chart.
@@ -35,12 +36,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Represents the drawer responsible for handling the rendering logic of VWAP (Volume Weighted Average Price) on a chart.
         /// </summary>
-        private readonly VwapLineDrawer vwapLineDrawer;
+        private readonly VwapDataRenderer vwapLineDrawer;
 
         /// <summary>
         /// Represents the loader responsible for loading VWAP (Volume Weighted Average Price) data.
         /// </summary>
-        private readonly VwapLoader vwapLoader;
+        private readonly 난.난넌 vwapLoader;
 
         /// <summary>
         /// Provides settings for rendering VWAP.
@@ -55,7 +56,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Builds the forward extension of the VWAP lines.
         /// </summary>
-        private readonly VwapForwardExtensionDrawer vwapForwardExtensionDrawer;
+        private readonly 너.VwapForwardExtensions vwapForwardExtensionDrawer;
 
         private double minRendererValue;
         private double maxRendererValue;
@@ -158,16 +159,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.settings.OnRequiredSettingsChanged += this.Settings_OnRequiredSettingsChanged;
             this.settings.OnForwardExtensionSettingsChanged += this.Settings_OnForwardExtensionSettingsChanged;
 
-            this.vwapLoader = new VwapLoader();
+            this.vwapLoader = new 난.난넌();
             this.vwapLoader.AddOnLoadSuccessCallback(this.OnLoaderSuccessfulLoadDataCallback);
             this.vwapLoader.AddOnItemUpdatedCallback(this.vwapForwardExtensionDrawer_AddOnLoadSuccessCallback);
             this.vwapLoader.AddOnLoadSuccessCallback(this.vwapExtender_AddOnLoadSuccessCallback);
 
-            this.vwapForwardExtensionDrawer = new VwapForwardExtensionDrawer(vwapLoader, this.settings);
-            this.vwapForwardExtensionDrawer.ExtendIsComplete += this.VwapForwardExtensionDrawer_ExtendIsComplete;
+            this.vwapForwardExtensionDrawer = new 너.VwapForwardExtensions(vwapLoader, this.settings);
+            this.vwapForwardExtensionDrawer.Recalculated += this.VwapForwardExtensionDrawer_ExtendIsComplete;
 
             this.vwapExtender = new VwapDataExtender(this.vwapLoader, this.settings);
-            this.vwapLineDrawer = new VwapLineDrawer(this.settings);
+            this.vwapLineDrawer = new VwapDataRenderer(this.settings);
 
             this.Visible = false;
         }
@@ -235,7 +236,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         this.vwapLoader,
                         this.chart.mainPriceRenderer.cashSettings.ActiveConverter,
                         this.chart.BarsWidth,
-                        CurrentSessionContainer: this.CurrentSessionContainer);
+                        sessionsContainer: this.CurrentSessionContainer);
 
                 // Extremes come from what the line drawer produced for the visible range;
                 // FindMinMax later feeds them to autoscaling.
@@ -375,7 +376,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             if (this.vwapForwardExtensionDrawer != null)
             {
-                this.vwapForwardExtensionDrawer.ExtendIsComplete -= this.VwapForwardExtensionDrawer_ExtendIsComplete;
+                this.vwapForwardExtensionDrawer.Recalculated -= this.VwapForwardExtensionDrawer_ExtendIsComplete;
                 this.vwapForwardExtensionDrawer.Dispose();
             }
 
@@ -604,7 +605,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private void VwapForwardExtensionDrawer_ExtendIsComplete()
         {
             // The line drawer picks up the newly computed forward extension here.
-            this.vwapLineDrawer.UpdateForwardExtension(this.vwapForwardExtensionDrawer);
+            this.vwapLineDrawer.SetVwapAreasForwardExtensions(this.vwapForwardExtensionDrawer);
         }
 
         /// <summary>
@@ -627,11 +628,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // it; otherwise any old extension is cleared.
             if (this.settings.ShowVwapForwardExtension || this.settings.ShowDeviationsForwardExtensions)
             {
-                this.vwapForwardExtensionDrawer.ExtendToForward(this.chart.MainCashItemSeries.CashItem.historicalData, this.CurrentSessionContainer);
+                this.vwapForwardExtensionDrawer.Recalculate(this.chart.MainCashItemSeries.CashItem.historicalData, this.CurrentSessionContainer);
             }
             else
             {
-                this.vwapForwardExtensionDrawer.Clear();
+                this.vwapForwardExtensionDrawer.ClearAreas();
             }
         }
 
@@ -643,7 +644,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             value = double.NaN;
             if (this.vwapLoader.IsLoadedSuccessfully && this.vwapLoader.HistoricalData != null && this.vwapLoader.HistoricalData.Count > 0)
             {
-                var index = VwapLineDrawer.GetIndex(time, this.vwapLoader.HistoricalData, SeekOriginHistory.Begin);
+                var index = VwapDataRenderer.GetIndexByTime(time, this.vwapLoader.HistoricalData, SeekOriginHistory.Begin);
                 // The index may fall past the end of the data; in that case, or when the item is
                 // not an IVwapHistoryItem, the method returns false and value stays NaN.
                 var curItem = this.vwapLoader.HistoricalData.Count > index ? this.vwapLoader.HistoricalData[index, SeekOriginHistory.Begin] as IVwapHistoryItem : null;

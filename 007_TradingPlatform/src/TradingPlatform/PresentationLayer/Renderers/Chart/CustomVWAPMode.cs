@@ -6,6 +6,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum CustomVWAPMode
     {
         Anchored,
-        CustomRange
+        CustomRange,
+        TimeInterval = CustomRange, // the VWAP drawing's name (h/vwap): from the left point to the right one
     }
 }

@@ -157,6 +157,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.Arc3P => new ArcDataCacheTool(),
                 DrawingType.ArrowUp => new UpArrowDataCacheTool(),
                 DrawingType.ArrowDown => new DownArrowDataCacheTool(),
+                // the VWAP drawing the volume-analysis bar creates (h/vwap: no tool was made for it), under both names
+                DrawingType.VWAP => new ChartTools.CustomVwapDataCacheTool(),
+                DrawingType.CustomVWAP => new ChartTools.CustomVwapDataCacheTool(),
                 _ => null
             };
         }

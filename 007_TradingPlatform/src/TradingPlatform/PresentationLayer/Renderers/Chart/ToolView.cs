@@ -445,6 +445,10 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.POC:
           toolView = (ToolView) new POCLineToolView(dataCacheTool);
           break;
+        // the VWAP drawing (h/vwap: its view had no case, so the drawing was never shown)
+        case DrawingType.CustomVWAP:
+          toolView = (ToolView) new DrawingTools.VwapToolView(dataCacheTool);
+          break;
         case DrawingType.WeekPOC:
           toolView = (ToolView) new WeekPOCLineToolView(dataCacheTool);
           break;

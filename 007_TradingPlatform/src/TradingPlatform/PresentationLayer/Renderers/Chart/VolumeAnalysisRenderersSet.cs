@@ -1547,12 +1547,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 string symbolName = chart.Model.Symbol.Name;
 
                 var tools = chart.ToolsRenderer.AllTools
-                    .OfType<VWAPTool>()
+                    .OfType<DrawingTools.VwapToolView>()
                     .Where(t => t.dataCacheTool.Symbol.Name == symbolName);
 
                 foreach (var vwap in tools)
                 {
-                    vwap.Reload(forceRecalculate);
+                    vwap.RequestReload(forceRecalculate);
                 }
 
                 var stepTools = chart.ToolsRenderer.AllTools

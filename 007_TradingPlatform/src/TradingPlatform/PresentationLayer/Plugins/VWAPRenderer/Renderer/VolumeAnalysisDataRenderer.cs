@@ -136,7 +136,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.VWAPRenderer.Renderer
                 {
                     if (lastDirection != lastVwap.Direction)
                     {
-                        if (lastVwap.Direction == VwapDirection.DownTrend)
+                        if (lastVwap.Direction == VwapDirection.Down)
                         {
                             downVwapPoints.Add(new List<Point>());
                             downCounter++;
@@ -153,7 +153,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.VWAPRenderer.Renderer
                     }
                     else
                     {
-                        if (lastVwap.Direction == VwapDirection.DownTrend)
+                        if (lastVwap.Direction == VwapDirection.Down)
                         {
                             downVwapPoints[downCounter].Add(drawingPoint);
                         }

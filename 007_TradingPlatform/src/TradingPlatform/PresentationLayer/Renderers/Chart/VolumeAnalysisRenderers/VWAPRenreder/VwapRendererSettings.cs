@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder.Models;
 
-    public class VwapRendererSettings : ICustomizable, IDisposable
+    public partial class VwapRendererSettings : ICustomizable, IDisposable
     {
         #region Properties
 
