@@ -58,6 +58,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// </summary>
         private readonly 너.VwapForwardExtensions vwapForwardExtensionDrawer;
 
+        /// <summary>
+        /// Plays the alerts of the VWAP line and bands when the last bar touches them (h/vwap: nothing made them, so the
+        /// alerts the settings offer never played).
+        /// </summary>
+        private readonly 너.VwapAlerts vwapAlerts;
+
         private double minRendererValue;
         private double maxRendererValue;
         private HistoryAggregation customHistoryAggregation;
@@ -169,6 +175,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             this.vwapExtender = new VwapDataExtender(this.vwapLoader, this.settings);
             this.vwapLineDrawer = new VwapDataRenderer(this.settings);
+            this.vwapAlerts = new 너.VwapAlerts(this.vwapLoader, this.settings);
 
             this.Visible = false;
         }
@@ -539,6 +546,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         internal void ClearData()
         {
             this.vwapLoader.ClearData();
+            this.vwapAlerts?.Reset();
         }
 
         /// <summary>
@@ -587,6 +595,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // recomputed.
             this.Extend();
             this.vwapExtender.Extend();
+            this.vwapAlerts.CheckAlerts(this.chart.MainCashItemSeries.CashItem.historicalData, this.CurrentSessionContainer);
         }
 
         /// <summary>
