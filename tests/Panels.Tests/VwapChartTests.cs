@@ -244,4 +244,53 @@ public class VwapChartTests
         Assert.Equal(anchor.TicksLeft, vwap.TicksLeft);
         Assert.Equal((anchor[PriceType.High] + anchor[PriceType.Low] + anchor[PriceType.Close]) / 3, vwap.Value, 6);
     });
+
+    /// <summary>Forwards to the installed host and keeps the sounds it is asked to play.</summary>
+    public class SoundRecordingApplication : DispatchProxy
+    {
+        public TradingPlatform.PresentationLayer.Plugins.IApplication Inner;
+        public readonly List<string> Sounds = new();
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+        {
+            if (targetMethod.Name == "SendCommand" && args[0] is TradingPlatform.PresentationLayer.Plugins.ApplicationCommandPlaySound sound)
+                lock (this.Sounds)
+                    this.Sounds.Add(sound.SoundPath);
+            try { return targetMethod.Invoke(this.Inner, args); }
+            catch (TargetInvocationException e) { throw e.InnerException!; }
+        }
+    }
+
+    // With the alert switched on, a new VWAP item whose line the last bar touches plays the alert's sound once (nothing
+    // made the renderer's alerts, so they never played).
+    [Fact]
+    public void Vwap_alert_plays_once_when_the_last_bar_touches_the_line() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = OpenChart(VwapTestVendor.Symbol("VWP5"));
+        var renderer = ShowVwap(chart, items =>
+        {
+            var alert = (SettingItemFile)items.Single(i => i.Name == "Settings_Alert");
+            alert.Value = "/sounds/vwap.wav";
+            alert.Checked = true;
+        });
+        var instance = typeof(TradingPlatform.PresentationLayer.Plugins.Application).GetProperty("Instance")!;
+        var host = DispatchProxy.Create<TradingPlatform.PresentationLayer.Plugins.IApplication, SoundRecordingApplication>();
+        var recorder = (SoundRecordingApplication)(object)host;
+        recorder.Inner = (TradingPlatform.PresentationLayer.Plugins.IApplication)instance.GetValue(null)!;
+        instance.SetValue(null, host);
+        try
+        {
+            var vwap = (HistoricalData)Field(renderer, "vwapLoader").GetType().GetProperty("HistoricalData")!.GetValue(Field(renderer, "vwapLoader"))!;
+            var last = (VwapTestVendor.VwapItem)vwap[0, SeekOriginHistory.End];
+            var add = typeof(HistoricalData).GetMethod("AddNewItem", BindingFlags.NonPublic | BindingFlags.Instance)!;
+            for (int i = 1; i <= 2; i++)
+                add.Invoke(vwap, [new VwapTestVendor.VwapItem { TicksLeft = last.TicksLeft + i * TimeSpan.TicksPerMinute, RangeIndex = 1, Value = 100.2 }, false, null]);
+
+            Assert.Equal(["/sounds/vwap.wav"], recorder.Sounds);
+        }
+        finally
+        {
+            instance.SetValue(null, recorder.Inner);
+        }
+    });
 }
