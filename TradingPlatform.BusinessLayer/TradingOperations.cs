@@ -16,14 +16,14 @@ public partial class TradingOperation
 }
 
 /// <summary>What a trading operation is about: its symbol and account.</summary>
-public class TradingOperationParameters
+public partial class TradingOperationParameters
 {
     public Symbol Symbol { get; set; }
     public Account Account { get; set; }
 }
 
 /// <summary>Whether the platform allows trading operations.</summary>
-public static class TradingOperations
+public static partial class TradingOperations
 {
     /// <summary>
     /// Whether the operation is allowed: the symbol's and the account's connections are connected (and one connection

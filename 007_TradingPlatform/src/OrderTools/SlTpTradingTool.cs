@@ -11,6 +11,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingTools;
+using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.View.TradingTools.Controls;
 
 namespace OrderTools
 {
@@ -19,14 +20,14 @@ namespace OrderTools
     /// SL/TP is its own order tied to a position, or ParentOrder when it is a bracket on a pending
     /// order. When TradingOrder is set, it always takes priority over ParentOrder.
     /// </summary>
-    internal class SlTpTradingTool : TradingToolViewBase, IDisposable, ITradingToolVisualGroupingSupport
+    internal partial class SlTpTradingTool : TradingToolViewBase, IDisposable, ITradingToolVisualGroupingSupport
     {
         public Position ParentPosition;
         public IOrder ParentOrder;
         public IOrder TradingOrder;
         internal IGetOrderParameters getOrderParameters;
         private bool isStopLoss;
-        private SlTpControlButton controlButton;
+        private SlTpTradingToolControl controlButton;
         private readonly SlTpTradingToolStyle style;
 
         protected virtual bool AllowCancelOrder
@@ -222,13 +223,13 @@ namespace OrderTools
 
             TradingToolViewBase parentTool = null;
             if (ParentOrder != null)
-                parentTool = myRenderer.GetTool(parentOrder.Id, typeof(OrderTradingTool));
+                parentTool = myRenderer.GetToolByTicketAndType(parentOrder.Id, typeof(OrderTradingToolView));
             else if (TradingOrder != null && !string.IsNullOrEmpty(TradingOrder.PositionId))
-                parentTool = myRenderer.GetTool(TradingOrder.PositionId, typeof(PositionTradingTool));
+                parentTool = myRenderer.GetToolByTicketAndType(TradingOrder.PositionId, typeof(PositionTradingToolView));
 
-            controlButton = new SlTpControlButton(this.isStopLoss, myRenderer, ParentOrder, TradingOrder, style);
+            controlButton = new SlTpTradingToolControl(this.isStopLoss, myRenderer, ParentOrder, TradingOrder, style);
             controlButton.OnClose += OnCloseSltp;
-            controlButton.AddModifyHandler(OnModifySltp);
+            controlButton.OnTrailingStopChanged += OnModifySltp;
             if (parentTool != null)
                 controlButton.IsCollapsed = parentTool.Collapsed;
             movingType = MovingType.OnlyY;
@@ -283,8 +284,8 @@ namespace OrderTools
                 // The offset is a percentage of the window width. For example, 5% of an 800 px
                 // window gives 40 px. Position-linked orders use the position offset setting, and
                 // everything else uses the order setting.
-                var modifcuator = (int)((TradingOrder != null && !string.IsNullOrEmpty(TradingOrder.PositionId) ? myRenderer.PositionToolsSettings.OffsetPercentage : myRenderer.OrderToolsSettings.OffsetPercentage) / 100d * window.ClientRectangle.Width);
-                if (myRenderer == null || myRenderer.TradingToolsAlignment == TradingToolsAlignment.Free)
+                var modifcuator = (int)((TradingOrder != null && !string.IsNullOrEmpty(TradingOrder.PositionId) ? myRenderer.positionTradeStyle.OffsetPercentage : myRenderer.orderTradeStyle.OffsetPercentage) / 100d * window.ClientRectangle.Width);
+                if (myRenderer == null || myRenderer.TradingToolsAlignment == TradingToolsAlignment.Left)
                     distance = 15 + sklad + modifcuator;
                 else
                     distance = dist - (controlButton.Rectangle.Width > 0 ? controlButton.Rectangle.Width : 10) - 10 - modifcuator;
@@ -310,7 +311,7 @@ namespace OrderTools
 
                         List<string> controlButtonText = DescriptionText();
                         controlButton.Location = iconRect.Location;
-                        controlButton.DrawIconText(controlButtonText);
+                        controlButton.SetInfoText(controlButtonText);
                         controlButton.IsTrailingStop = isTrailingStop;
                         controlButton.AllowTrailingStop = AllowTS;
                         controlButton.Draw(gr, window);
@@ -360,7 +361,7 @@ namespace OrderTools
                     bool isParentGroupCollapsed = false;
                     if (ParentOrder != null)
                     {
-                        var parentTool = myRenderer?.GetTool(ParentOrder.Id, typeof(OrderTradingTool));
+                        var parentTool = myRenderer?.GetToolByTicketAndType(ParentOrder.Id, typeof(OrderTradingToolView));
                         if (parentTool != null)
                         {
                             if (isSl)
@@ -378,7 +379,7 @@ namespace OrderTools
                     }
                     else if (TradingOrder != null && !string.IsNullOrEmpty(TradingOrder.PositionId))
                     {
-                        var parentTool = myRenderer.GetTool(TradingOrder.PositionId, typeof(PositionTradingTool));
+                        var parentTool = myRenderer.GetToolByTicketAndType(TradingOrder.PositionId, typeof(PositionTradingToolView));
                         if (parentTool != null)
                         {
                             if (isSl)
@@ -397,7 +398,7 @@ namespace OrderTools
 
                     if (DrawBindLines && !isParentGroupCollapsed)
                     {
-                        if (myRenderer == null || myRenderer.TradingToolsAlignment == TradingToolsAlignment.Free)
+                        if (myRenderer == null || myRenderer.TradingToolsAlignment == TradingToolsAlignment.Left)
                         {
                             gr.DrawLine(bindLinePen, iconRect.Left - 5, singleOrderY, iconRect.Left, singleOrderY);
                             if (parentLineY > singleOrderY)
@@ -420,7 +421,7 @@ namespace OrderTools
                     // below.
                     if (ParentOrder != null)
                     {
-                        var parentTool = myRenderer.GetTool(ParentOrder.Id, typeof(OrderTradingTool));
+                        var parentTool = myRenderer.GetToolByTicketAndType(ParentOrder.Id, typeof(OrderTradingToolView));
                         if (isSl)
                             parentTool.DrawSlLine = false;
                         else
@@ -428,7 +429,7 @@ namespace OrderTools
                     }
                     else if (TradingOrder != null && !string.IsNullOrEmpty(TradingOrder.PositionId))
                     {
-                        var parentTool = myRenderer.GetTool(TradingOrder.PositionId, typeof(PositionTradingTool));
+                        var parentTool = myRenderer.GetToolByTicketAndType(TradingOrder.PositionId, typeof(PositionTradingToolView));
                         if (isSl)
                             parentTool.DrawSlLine = false;
                         else
@@ -590,7 +591,7 @@ namespace OrderTools
 
                     if (TradingOrder == null)
                     {
-                        orderParameters = new ModifyOrderRequestParameters(ParentOrder) { SendingSource = myRenderer.TradingChart.SendingSource };
+                        orderParameters = new ModifyOrderRequestParameters(ParentOrder) { SendingSource = myRenderer.Chart.SendingSource };
 
                         if (isSl)
                         {
@@ -645,7 +646,7 @@ namespace OrderTools
                     }
                     else if (!string.IsNullOrEmpty(TradingOrder.PositionId))
                     {
-                        orderParameters = new ModifyOrderRequestParameters(TradingOrder) { SendingSource = myRenderer.TradingChart.SendingSource };
+                        orderParameters = new ModifyOrderRequestParameters(TradingOrder) { SendingSource = myRenderer.Chart.SendingSource };
                         // A trailing own order sends its new distance from the current price as
                         // TrailOffset, not as a fixed trigger.
                         if (isTrailingStop)
@@ -722,9 +723,9 @@ namespace OrderTools
             ResetMouse();
         }
 
-        internal override void OnMouseDown(ChartMouseNativeEventArgs args)
+        internal override void HandleMouseDown(ChartMouseNativeEventArgs args)
         {
-            base.OnMouseDown(args);
+            base.HandleMouseDown(args);
             controlButton.CheckMouseDown(args);
         }
 
@@ -932,7 +933,7 @@ namespace OrderTools
 
             // The operation is reported before the cancel command runs. TradeWasModified greys the
             // marker only while the command executes.
-            getOrderParameters.ChartVisualTrading(ParentOrder, isSl ? ChartTradingOperation.CancelStopLoss : ChartTradingOperation.CancelTakeProfit, null);
+            getOrderParameters.ChartVisualTrading(ParentOrder, isSl ? ChartTradingOperation.RemoveSL : ChartTradingOperation.RemoveTP, null);
             TradeWasModified = true;
 
             if (TradingOrder == null)
@@ -949,7 +950,7 @@ namespace OrderTools
 
             if (ParentOrder != null)
             {
-                orderParameters = new ModifyOrderRequestParameters(ParentOrder) { SendingSource = myRenderer.TradingChart.SendingSource };
+                orderParameters = new ModifyOrderRequestParameters(ParentOrder) { SendingSource = myRenderer.Chart.SendingSource };
                 // This toggle switches trailing on for a plain stop. An absolute stop-loss is
                 // converted to an offset from the entry: a buy at 100.00 with SL 99.00 and a 0.25
                 // tick gives 4 ticks.
@@ -982,7 +983,7 @@ namespace OrderTools
             }
             else if (ParentPosition != null)
             {
-                orderParameters = new ModifyOrderRequestParameters(TradingOrder) { SendingSource = myRenderer.TradingChart.SendingSource };
+                orderParameters = new ModifyOrderRequestParameters(TradingOrder) { SendingSource = myRenderer.Chart.SendingSource };
                 OrderTypeBehavior behavior;
                 // Turning on trailing for a position stop keeps its current distance from the
                 // market as TrailOffset, and switches to the StopLimit close-order type.
@@ -1057,7 +1058,7 @@ namespace OrderTools
         public bool InGroup { get => inGroup; set => inGroup = value; }
         double ITradingToolVisualGroupingSupport.OriginalPrice { get => dataCacheTool.Points[0][1]; }
         int ITradingToolVisualGroupingSupport.OriginalYCoord => screenPoints[0][1];
-        Pen ITradingToolVisualGroupingSupport.PriceLinePen => controlButton?.GetPriceLinePen();
+        Pen ITradingToolVisualGroupingSupport.PriceLinePen => controlButton?.GetOrSetPen();
         int ITradingToolVisualGroupingSupport.MaxX => controlButton.Rectangle.Right;
     }
 }

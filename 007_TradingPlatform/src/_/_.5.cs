@@ -13,15 +13,16 @@ using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.View
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Trading;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
+using TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls;
 
 namespace 넎;
 
-class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
+partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 {
     protected readonly ITradingObject tradingObject;
     public IOrder order;
-    public 넎내 takeProfitTool;
-    public 넎내 stopLossTool;
+    public OrderTools.SlTpTradingTool takeProfitTool;
+    public OrderTools.SlTpTradingTool stopLossTool;
     protected const int IconOffset = 8;
     private bool tradeWasModified;
     protected Rectangle slRect;
@@ -142,8 +143,8 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
             // point assumes the controller exists, so an object that is not an order leaves it
             // unassigned.
             tradingObjectController = order is LocalOrder localOrder ?
-                new 냤.냤냦(localOrder, myRenderer, style, bracketsStyle) :
-                new 냤.냤낕(order, myRenderer, style, bracketsStyle);
+                new OrderTradingObjectControl(localOrder, myRenderer, style, bracketsStyle) :
+                new OrderTradingObjectControl(order, myRenderer, style, bracketsStyle);
             tradingObjectController.Initialize();
             tradingObjectController.OnThemeChanged();
             tradingObjectController.OnClose += OnCloseRequested;
@@ -166,7 +167,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
         // A live update cancels any drag that is not in progress, so a stale movingPrice cannot
         // outlive the order change.
-        if (!낒냕냕.낒낣넑)
+        if (!movement.IsMoving)
             CancelMoving();
     }
 
@@ -196,7 +197,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         if (myRenderer == null)
             return;
 
-        if ((!myRenderer.ShowPositions) && GetType() == typeof(냤.냤날))
+        if ((!myRenderer.ShowPositions) && GetType() == typeof(PositionTradingToolView))
             return;
 
         if ((!myRenderer.ShowOrders) && GetType() == typeof(넎낹))
@@ -425,7 +426,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
             // Orders in an OCO group can use separate colours: non-limit orders get the stop
             // colours and limit orders get the limit colours. Otherwise the colour follows the
             // order side.
-            if (toolStyle is 냣.냣냏 { IsSeparateOCOColors: true } ocoStyle)
+            if (toolStyle is 냣.OrderTradingToolStyle { IsSeparateOCOColors: true } ocoStyle)
             {
                 if (order.OrderType.Behavior != OrderTypeBehavior.Limit)
                 {
@@ -447,7 +448,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
     {
         if (!string.IsNullOrEmpty(order?.GroupId))
         {
-            if (toolStyle is 냣.냣냏 { IsSeparateOCOColors: true } ocoStyle)
+            if (toolStyle is 냣.OrderTradingToolStyle { IsSeparateOCOColors: true } ocoStyle)
             {
                 if (order.OrderType.Behavior != OrderTypeBehavior.Limit)
                 {
@@ -517,7 +518,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
         SlTpTradingToolStyle style = slLine ? bracketsStyle.StopLoss : bracketsStyle.TakeProfit;
 
-        slTpInfoRectangle.Text = $"{(slLine ? global::g.qf.낭냈() : global::g.qf.낭낳())}{global::g.qf.냝()}{tradingObject.Symbol.FormatOffset(price.Price, global::g.qf.낣낫())} / {tradingObject.Symbol.FormatQuantity(price.Quantity, true)}";
+        slTpInfoRectangle.Text = $"{(slLine ? global::g.qf.낭냈() : global::g.qf.낭낳())}{(global::g.qf.냝())}{tradingObject.Symbol.FormatOffset(price.Price, global::g.qf.낣낫())} / {tradingObject.Symbol.FormatQuantity(price.Quantity, true)}";
 
         if (myRenderer.TradingToolsAlignment == TradingToolsAlignment.Left)
         {
@@ -571,7 +572,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         if (TradeWasModified)
             return false;
 
-        if ((!myRenderer.ShowPositions) && GetType() == typeof(냤.냤날))
+        if ((!myRenderer.ShowPositions) && GetType() == typeof(PositionTradingToolView))
             return false;
 
         if ((!myRenderer.ShowOrders) && GetType() == typeof(넎낹))
@@ -596,7 +597,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         if (TradeWasModified)
             return false;
 
-        if ((!myRenderer.ShowPositions) && GetType() == typeof(냤.냤날))
+        if ((!myRenderer.ShowPositions) && GetType() == typeof(PositionTradingToolView))
             return false;
 
         if ((!myRenderer.ShowOrders) && GetType() == typeof(넎낹))
@@ -639,14 +640,14 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
     public override bool CheckMinDistanceForStartMoving(int x, int y)
     {
-        var MouseDownHover = ((OrderToolSelection)낒냕낗).MouseDownHover;
+        var MouseDownHover = ((OrderToolSelection)selection).MouseDownHover;
         // A move needs trading to be unlocked and the mouse to have travelled at least
         // MinDistanceForStartMoving. Dragging the body requires modify permission and no OCO
         // capture; dragging a level requires the matching SL or TP permission.
         return (!Utils.LockTrading && (tradingObjectController.IsHovered && AllowModify && !tradingObjectController.IsOCOCaptureMouse ||
                                             (tradingObjectController.IsSlCaptureMouse && AllowSL && !Utils.LockTrading ||
                                              tradingObjectController.IsTpCaptureMouse && AllowTP && !Utils.LockTrading)))
-                && !(Math.Abs(낒냕냕.낒낣났 - y) < MinDistanceForStartMoving);
+                && !(Math.Abs(movement.PrevY - y) < MinDistanceForStartMoving);
     }
 
     public override void ProcessMoveStart()
@@ -657,7 +658,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         // amount so dragging begins from where the plate appears.
         if (((ITradingToolVisualGroupingSupport)this).ShiftedYCoord.HasValue)
         {
-            낒냕냕.낒낣났 -= ((ITradingToolVisualGroupingSupport)this).ShiftedYCoord.Value - ((ITradingToolVisualGroupingSupport)this).OriginalYCoord;
+            movement.PrevY -= ((ITradingToolVisualGroupingSupport)this).ShiftedYCoord.Value - ((ITradingToolVisualGroupingSupport)this).OriginalYCoord;
         }
 
         // Looks up the linked stop-loss and take-profit tools by id suffix so they can be moved
@@ -666,7 +667,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         {
             if (order.TakeProfit != null)
             {
-                takeProfitTool = (넎내)myRenderer.낿(order.Id + "_TP", typeof(넎내));
+                takeProfitTool = (OrderTools.SlTpTradingTool)myRenderer.GetToolByTicketAndType(order.Id + "_TP", typeof(OrderTools.SlTpTradingTool));
             }
             else if (takeProfitTool != null)
             {
@@ -675,7 +676,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
             if (order.StopLoss != null)
             {
-                stopLossTool = (넎내)myRenderer.낿(order.Id + "_SL", typeof(넎내));
+                stopLossTool = (OrderTools.SlTpTradingTool)myRenderer.GetToolByTicketAndType(order.Id + "_SL", typeof(OrderTools.SlTpTradingTool));
             }
             else if (stopLossTool != null)
             {
@@ -686,7 +687,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
     public override void ProcessNewPosition(ChartWindow window, double x, double y, ChartCashItemSeries cashItemSeries = null)
     {
-        var MouseDownHover = ((OrderToolSelection)낒냕낗).MouseDownHover;
+        var MouseDownHover = ((OrderToolSelection)selection).MouseDownHover;
         // Set first so hit tests are refused for the rest of the drag.
         TradeWasModified = true;
         tradingObjectController.ErrorMode = false;
@@ -740,22 +741,22 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
                 double oldPrice = Price;
                 decimal newSLOffset = global::너.너냼.낒(order.Symbol, oldPrice, (decimal)stopLossTool.Price - (decimal)oldPrice, false);
                 double price = movingPrice;
-                stopLossTool.낒낲냳 = (double)global::너.너냼.낿(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newSLOffset * Math.Sign(stopLossTool.Price - oldPrice), false);
+                stopLossTool.MovingPrice = (double)global::너.너냼.낿(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newSLOffset * Math.Sign(stopLossTool.Price - oldPrice), false);
                 switch (dataType)
                 {
                     case ChartCashItemSeriesDataType.Absolute:
-                        stopLossTool.낒낲넋 = (int)Math.Round(window.PointsConverter.GetScreenY(stopLossTool.낒낲냳));
+                        stopLossTool.movingScreenY = (int)Math.Round(window.PointsConverter.GetScreenY(stopLossTool.MovingPrice));
                         break;
                     case ChartCashItemSeriesDataType.Relative:
-                        stopLossTool.낒낲넋 = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.relativeDataConverter.Calculate(stopLossTool.낒낲냳)));
+                        stopLossTool.movingScreenY = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.relativeDataConverter.Calculate(stopLossTool.MovingPrice)));
                         break;
                     case ChartCashItemSeriesDataType.Log:
-                        stopLossTool.낒낲넋 = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.logDataConverter.Calculate(stopLossTool.낒낲냳)));
+                        stopLossTool.movingScreenY = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.logDataConverter.Calculate(stopLossTool.MovingPrice)));
                         break;
                 }
                 stopLossTool.TradeWasModified = true;
-                stopLossTool.낒낲냒 = newValue;
-                stopLossTool.낒낲냃 = (int)y;
+                stopLossTool.parentMovePrice = newValue;
+                stopLossTool.parentLineY = (int)y;
             }
 
             if (takeProfitTool != null)
@@ -763,23 +764,23 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
                 double oldPrice = Price;
                 decimal newTPOffset = global::너.너냼.낒(order.Symbol, oldPrice, (decimal)takeProfitTool.Price - (decimal)oldPrice, false);
                 double price = movingPrice;
-                takeProfitTool.낒낲냳 = (double)global::너.너냼.낿(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newTPOffset * Math.Sign(takeProfitTool.Price - oldPrice), false);
+                takeProfitTool.MovingPrice = (double)global::너.너냼.낿(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newTPOffset * Math.Sign(takeProfitTool.Price - oldPrice), false);
                 switch (dataType)
                 {
                     case ChartCashItemSeriesDataType.Absolute:
-                        takeProfitTool.낒낲넋 = (int)Math.Round(window.PointsConverter.GetScreenY(takeProfitTool.낒낲냳));
+                        takeProfitTool.movingScreenY = (int)Math.Round(window.PointsConverter.GetScreenY(takeProfitTool.MovingPrice));
                         break;
                     case ChartCashItemSeriesDataType.Relative:
-                        takeProfitTool.낒낲넋 = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.relativeDataConverter.Calculate(takeProfitTool.낒낲냳)));
+                        takeProfitTool.movingScreenY = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.relativeDataConverter.Calculate(takeProfitTool.MovingPrice)));
                         break;
                     case ChartCashItemSeriesDataType.Log:
-                        takeProfitTool.낒낲넋 = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.logDataConverter.Calculate(takeProfitTool.낒낲냳)));
+                        takeProfitTool.movingScreenY = (int)Math.Round(window.PointsConverter.GetScreenY(cashItemSeries.settings.logDataConverter.Calculate(takeProfitTool.MovingPrice)));
                         break;
                 }
 
                 takeProfitTool.TradeWasModified = true;
-                takeProfitTool.낒낲냒 = price;
-                takeProfitTool.낒낲냃 = (int)y;
+                takeProfitTool.parentMovePrice = price;
+                takeProfitTool.parentLineY = (int)y;
             }
         }
 
@@ -791,7 +792,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         try
         {
             reset = ResetModification;
-            mouseDownSelection = ((OrderToolSelection)낒냕낗).MouseDownHover;
+            mouseDownSelection = ((OrderToolSelection)selection).MouseDownHover;
             // An invalid level is dropped without sending anything, and all drag state is cleared.
             if (tradingObjectController.ErrorMode)
             {
@@ -814,7 +815,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
             orderParameters = new ModifyOrderRequestParameters(order)
             {
-                SendingSource = myRenderer.낒낵냺.SendingSource
+                SendingSource = myRenderer.Chart.SendingSource
             };
 
             if (tradingObjectController.IsMouseCaptured || tradingObjectController.IsSlCaptureMouse || tradingObjectController.IsTpCaptureMouse)
@@ -902,7 +903,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
                             orderParameters.TakeProfit = SlTpHolder.CreateTP(newTPPrice, PriceMeasurement.Absolute);
                             // Dereferenced without a null check, so it relies on ProcessMoveStart
                             // having found the linked tool whenever the order has this level.
-                            takeProfitTool.낒낲넇 = newPrice;
+                            takeProfitTool.parentCachedPrice = newPrice;
 
                             cancel += takeProfitTool.Updated;
                         }
@@ -913,7 +914,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
                             var newSLPrice = symbol.CalculatePrice(order.StopLoss.Price, ticks);
 
                             orderParameters.StopLoss = SlTpHolder.CreateSL(newSLPrice, PriceMeasurement.Absolute);
-                            stopLossTool.낒낲넇 = newPrice;
+                            stopLossTool.parentCachedPrice = newPrice;
 
                             cancel += stopLossTool.Updated;
                         }
@@ -967,9 +968,9 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         ResetMouse();
     }
 
-    internal override void 냶(ChartMouseNativeEventArgs args)
+    internal override void HandleMouseDown(ChartMouseNativeEventArgs args)
     {
-        base.냶(args);
+        base.HandleMouseDown(args);
 
         tradingObjectController.CheckMouseDown(args);
 
@@ -1040,9 +1041,9 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
     public override void ProcessClick()
     {
-        var MouseDownHover = ((OrderToolSelection)낒냕낗).MouseDownHover;
+        var MouseDownHover = ((OrderToolSelection)selection).MouseDownHover;
         // A click counts only when the mouse is released over the same element it was pressed on.
-        if (MouseDownHover == ((OrderToolSelection)낒냕낗).CurrentHover)
+        if (MouseDownHover == ((OrderToolSelection)selection).CurrentHover)
         {
             switch (MouseDownHover)
             {
@@ -1094,7 +1095,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
     protected override void ResetMouse()
     {
-        ((OrderToolSelection)낒냕낗).MouseDownHover = ToolSelectionType.None;
+        ((OrderToolSelection)selection).MouseDownHover = ToolSelectionType.None;
         // After an invalid level drag, both level handles are collapsed and their hover state is
         // cleared.
         if (tradingObjectController.ErrorMode)
@@ -1122,22 +1123,22 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         }
 
         if (stopLossTool != null)
-            stopLossTool.낒낲냒 = -1;
+            stopLossTool.parentMovePrice = -1;
 
         if (takeProfitTool != null)
-            takeProfitTool.낒낲냒 = -1;
+            takeProfitTool.parentMovePrice = -1;
     }
 
-    internal override void 넌(ChartMouseNativeEventArgs args)
+    internal override void HandleMouseMove(ChartMouseNativeEventArgs args)
     {
-        base.넌(args);
+        base.HandleMouseMove(args);
 
         // The event is marked handled when the controller cannot take the input, so the chart gets
         // nothing further from it.
         args.Handled = !tradingObjectController.CanControl;
     }
 
-    internal override NativeCursors 낰(ChartMouseNativeEventArgs args)
+    internal override NativeCursors GetCursor(ChartMouseNativeEventArgs args)
     {
         if (tradingObjectController.IsBodyHovered && AllowModify)
         {
@@ -1159,10 +1160,10 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         return NativeCursors.None;
     }
 
-    internal override string 낣(ChartMouseNativeEventArgs args)
+    internal override string GetToolTipText(ChartMouseNativeEventArgs args)
     {
         string retString = string.Empty;
-        if (((OrderToolSelection)낒냕낗).CurrentHover == ToolSelectionType.Info)
+        if (((OrderToolSelection)selection).CurrentHover == ToolSelectionType.Info)
         {
             retString = g.qf.냴냉();
         }
@@ -1176,7 +1177,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
             return retString;
         }
 
-        return base.낣(args);
+        return base.GetToolTipText(args);
     }
 
     public override void Dispose()
@@ -1226,7 +1227,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
     public void UpdateOcoAvailability()
     {
-        if (tradingObjectController is 냤.냤낕 controller)
+        if (tradingObjectController is OrderTradingObjectControl controller)
         {
             controller.AllowOCO = GetOcoCandidates(order).Count > 0;
         }
@@ -1256,7 +1257,7 @@ class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
             // focus removes the highlight only if this entry had set it.
             menuItem.FocusedChanged += () =>
             {
-                var visualTradingTool = myRenderer.낿(candidate.Id, typeof(넎낹));
+                var visualTradingTool = myRenderer.GetToolByTicketAndType(candidate.Id, typeof(넎낹));
                 if (visualTradingTool != null)
                 {
                     if (menuItem.Focused)

@@ -1,6 +1,6 @@
 // Chart centre (h/charta): the styles of the chart's trading overlay that the trading-tools renderer creates and no
 // file of the repository defines: positions (TradeStyle), orders (OrderTradeStyle: buy/sell plates, the offset of
-// the order buttons) and the user's trades (markers, their connecting line); built on the SL/TP style that is there.
+// the order buttons: now the repository's 냣.OrderTradingToolStyle, joined in Missing/ChartTrading) and the user's trades (markers, their connecting line); built on the SL/TP style that is there.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -17,29 +17,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             this.Visible = true;
         }
-    }
 
-    /// <summary>The style of the order plates: the buy and sell plates and texts, and where the order buttons sit
-    /// (percent of the window's width from the right).</summary>
-    public class OrderTradeStyle : SlTpTradingToolStyle
-    {
-        public OrderTradeStyle(IChartTradingToolsFontsProvider fontsProvider, string name)
-            : base(fontsProvider)
-        {
-            this.Name = name;
-            this.Visible = true;
-            this.OnThemeChanged();
-        }
-
-        internal ColorResource BuyPlateStyle { get; } = new ColorResource { Color = Color.FromArgb(38, 166, 154) };
-
-        internal ColorResource BuyPlateTextStyle { get; } = new ColorResource { Color = Color.White };
-
-        internal ColorResource SellPlateStyle { get; } = new ColorResource { Color = Color.FromArgb(239, 83, 80) };
-
-        internal ColorResource SellPlateTextStyle { get; } = new ColorResource { Color = Color.White };
-
-        public double OffsetPercentage { get; set; } = 10;
+        /// <summary>Where the position's SL/TP plates sit: percent of the window's width from the edge (the SL/TP
+        /// tool's offset of position orders).</summary>
+        public int OffsetPercentage { get; set; }
     }
 
     /// <summary>The style of the user's trade markers: shown or not, their billets, the line joining a position's

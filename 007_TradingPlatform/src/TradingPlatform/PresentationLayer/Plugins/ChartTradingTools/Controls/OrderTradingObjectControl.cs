@@ -40,7 +40,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
         /// Null when the style passed in is not of this type; several members dereference it
         /// without a check, so callers are expected to pass that style.
         /// </summary>
-        private 냣.냣냏 orderToolStyle;
+        private 냣.OrderTradingToolStyle orderToolStyle;
         #endregion
 
         #region Overriden Protected properties
@@ -77,12 +77,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
 
                 // Bracket views are looked up by the order id plus a suffix; the lookup only
                 // happens when the order actually has that bracket.
-                if (order?.StopLoss != null && renderer.낿(order.Id + g.qf.넄낝(), typeof(넎.넎내)) is { } slToolView)
+                if (order?.StopLoss != null && renderer.GetToolByTicketAndType(order.Id + g.qf.넄낝(), typeof(OrderTools.SlTpTradingTool)) is { } slToolView)
                 {
                     slToolView.Collapsed = IsCollapsed;
                 }
 
-                if (order?.TakeProfit != null && renderer.낿(order.Id + g.qf.넄냽(), typeof(넎.넎내)) is { } tpToolView)
+                if (order?.TakeProfit != null && renderer.GetToolByTicketAndType(order.Id + g.qf.넄냽(), typeof(OrderTools.SlTpTradingTool)) is { } tpToolView)
                 {
                     tpToolView.Collapsed = IsCollapsed;
                 }
@@ -176,7 +176,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
         {
             get
             {
-                if (tradingToolStyle is 냣.냣냏 s)
+                if (tradingToolStyle is 냣.OrderTradingToolStyle s)
                 {
                     if (s.OCOVisibility == TradingToolBaseStyleElementVisibility.Hidden)
                     {
@@ -246,7 +246,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
             this.renderer = renderer;
             IsBuy = isBuy;
 
-            orderToolStyle = tradingToolStyle as 냣.냣냏;
+            orderToolStyle = tradingToolStyle as 냣.OrderTradingToolStyle;
         }
 
         #endregion
@@ -328,8 +328,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
                 shadowController.Draw(gr, tradingToolStyle.PlateBackgroundStyle.Brush, Rectangle);
             }
 
-            glyphController.TextYCorrection = 난.난냒.낿(tradingToolStyle.FontsProvider.GlyphFont.Size);
-            glyphController.TextXCorrection = 난.난냒.낿();
+            glyphController.TextYCorrection = Global.GetTextYCorrection(tradingToolStyle.FontsProvider.GlyphFont.Size);
+            glyphController.TextXCorrection = Global.GetTextXCorrection();
             glyphController.Draw(gr, plateStyle.Brush, plateHoverStyle.Brush, plateStyle.Pen, plateHoverStyle.Pen, textStyle, textHoverStyle, Height, tradingToolStyle.FontsProvider.GlyphFont);
 
             descriptionRectangle.Location = new Point(glyphController.Rectangle.Right, Location.Y);
@@ -339,8 +339,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
             quantityRectangle.Draw(gr, plateStyle.Brush, plateHoverStyle.Brush, plateStyle.Pen, plateHoverStyle.Pen, textStyle, textHoverStyle, Height, tradingToolStyle.FontsProvider.TextFont);
 
             closeGlyphController.Location = new Point(quantityRectangle.Rectangle.Right, Location.Y);
-            closeGlyphController.TextYCorrection = 난.난냒.낿(tradingToolStyle.FontsProvider.GlyphFont.Size);
-            closeGlyphController.TextXCorrection = 난.난냒.낿();
+            closeGlyphController.TextYCorrection = Global.GetTextYCorrection(tradingToolStyle.FontsProvider.GlyphFont.Size);
+            closeGlyphController.TextXCorrection = Global.GetTextXCorrection();
             closeGlyphController.Draw(gr, plateStyle.Brush, plateHoverStyle.Brush, plateStyle.Pen, plateHoverStyle.Pen, textStyle, textHoverStyle, Height, tradingToolStyle.FontsProvider.GlyphFont);
 
             if (tradingToolStyle.ShowPriceLabel)
@@ -447,7 +447,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
                         var pnl = Core.Instance.CalculatePnL(pnlRequestParameters);
                         // When the core returns no net PnL, a local estimate from side, prices and
                         // quantity is shown instead.
-                        var pnlStr = pnl?.NetPnL != null ? pnl.NetPnL.Format() : 냣.냣냓.낿(pnlRequestParameters.Symbol, pnlRequestParameters.Side, pnlRequestParameters.OpenPrice, pnlRequestParameters.ClosePrice, pnlRequestParameters.Quantity);
+                        var pnlStr = pnl?.NetPnL != null ? pnl.NetPnL.Format() : PositionTextResolver.GetValue(pnlRequestParameters.Symbol, pnlRequestParameters.Side, pnlRequestParameters.OpenPrice, pnlRequestParameters.ClosePrice, pnlRequestParameters.Quantity);
                         if (bracketsTradingToolStyle.StopLoss.PnLType == ChartTradingToolsRendererPnlType.TicksAndCurrency)
                         {
                             slPreviewController.Pnl = pnlStr;
@@ -560,7 +560,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
                         };
 
                         var pnl = Core.Instance.CalculatePnL(pnlRequestParameters);
-                        var pnlStr = pnl?.NetPnL != null ? pnl.NetPnL.Format() : 냣.냣냓.낿(pnlRequestParameters.Symbol, pnlRequestParameters.Side, pnlRequestParameters.OpenPrice, pnlRequestParameters.ClosePrice, pnlRequestParameters.Quantity);
+                        var pnlStr = pnl?.NetPnL != null ? pnl.NetPnL.Format() : PositionTextResolver.GetValue(pnlRequestParameters.Symbol, pnlRequestParameters.Side, pnlRequestParameters.OpenPrice, pnlRequestParameters.ClosePrice, pnlRequestParameters.Quantity);
                         if (bracketsTradingToolStyle.TakeProfit.PnLType == ChartTradingToolsRendererPnlType.TicksAndCurrency)
                         {
                             tpPreviewController.Pnl = pnlStr;
