@@ -86,7 +86,14 @@ public class ChartTradingToolsTests
         var vendor = (ChartTradingTestVendor)connection.Vendor;
         vendor.AddSymbol(symbolId);
         var symbol = connection.BusinessObjects.GetSymbol(symbolId);
-        var panel = ChartPanelClassTests.OpenChart<ChartPanel.ChartPanel>("ChartPanel", symbol);
+        // opened as ChartPanelClassTests.OpenChart opens it, on a window of 600x400
+        var application = TradingPlatform.PresentationLayer.Plugins.Application.Instance;
+        typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null);
+        typeof(TradingPlatform.PresentationLayer.Plugins.Application).GetProperty("Instance")!.SetValue(null, application);
+        var panel = Assert.IsType<ChartPanel.ChartPanel>(PanelTests.FindPanels()["ChartPanel"].CreatePlugin());
+        panel.Window = DispatchProxy.Create<TradingPlatform.PresentationLayer.Plugins.INativeWindow, DomSurfaceChartTests.SizedHeadless>();
+        panel.Initialize();
+        panel.Populate(new TradingPlatform.PresentationLayer.Plugins.PluginParameters { { TradingPlatform.PresentationLayer.Plugins.PluginSettingsPredefinedKeys.SymbolParameter, symbol } });
         var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
         chart.Model.Account = connection.BusinessObjects.Accounts.First(a => a.Id == ChartTradingTestVendor.ACCOUNT_ID);
         ChartPanelClassTests.Loaded(chart, s => s.HistoricalDataCount > 0);
@@ -105,6 +112,22 @@ public class ChartTradingToolsTests
         return bitmap;
     }
 
+    /// <summary>The mouse on the chart's trading overlay: the chart's own event arguments (its window under the point)
+    /// handed to the trading renderer's handlers.</summary>
+    private static void Mouse(Chart chart, string handler, int x, int y)
+    {
+        var args = chart.ImproveArgs(new TradingPlatform.BusinessLayer.Native.NativeMouseEventArgs(TradingPlatform.BusinessLayer.Native.NativeMouseButtons.Left, 1, x, y, 0));
+        typeof(ChartTradingToolsRenderer).GetMethod("ProcessMouse" + handler)!.Invoke(chart.EvnorixChartTradingToolsRenderer, [args]);
+    }
+
+    /// <summary>Where the order tool drew a part of its plate (a field of its controller: its description…).</summary>
+    private static Rectangle Plate(TradingToolViewBase tool, string part)
+    {
+        var controller = typeof(TradingToolViewBase).GetField("tradingObjectController", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(tool)!;
+        var field = controller.GetType().GetField(part, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(controller)!;
+        return (Rectangle)field.GetType().GetProperty("Rectangle")!.GetValue(field)!;
+    }
+
     // A working order of the chart's symbol and account shows as the order tool at its price, drawn on the chart.
     [Fact]
     public void A_working_order_shows_as_an_order_tool() => ChartPanelClassTests.Branded(() =>
@@ -117,5 +140,34 @@ public class ChartTradingToolsTests
         Assert.Equal(99.5, tool.Price);
         using var bitmap = Draw(chart);
         Assert.True(tool.VisibleInCurrentView);
+    });
+
+    // Dragging the order's plate down and letting go modifies the order's price through the core (the confirmation is
+    // answered yes): the broker gets the price under the mouse, and the tool follows the order's update.
+    [Fact]
+    public void Dragging_the_order_tool_modifies_the_orders_price() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, symbol) = TradingChart("CTO2");
+        string id = vendor.WorkingOrder("CTO2", Side.Buy, 99.5);
+        var tool = Tool(chart, id);
+        Draw(chart).Dispose();
+        var plate = Plate(tool, "descriptionRectangle");
+        int x = plate.Left + plate.Width / 2, y = plate.Top + plate.Height / 2;
+        // the mouse enters the chart, presses on the plate, drags it 40 px down and lets go
+        typeof(ChartBase).GetMethod("OnNativeMouseEnter", BindingFlags.NonPublic | BindingFlags.Instance)!
+            .Invoke(chart, [new TradingPlatform.BusinessLayer.Native.NativeMouseEventArgs(TradingPlatform.BusinessLayer.Native.NativeMouseButtons.None, 0, x, y, 0)]);
+        Mouse(chart, "Move", x, y);
+        Mouse(chart, "Down", x, y);
+        foreach (int dy in new[] { 2, 10, 20, 30, 40 })
+            Mouse(chart, "Move", x, y + dy);
+        Mouse(chart, "Up", x, y + 40);
+        for (int i = 0; i < 100 && vendor.Modified.All(m => m.OrderId != id); i++)
+            Thread.Sleep(20);
+
+        var modify = Assert.Single(vendor.Modified, m => m.OrderId == id);
+        double expected = symbol.RoundPriceToTickSize(chart.MainWindow.PointsConverter.GetDataY(y + 40));
+        Assert.True(modify.Price < 99.5);
+        Assert.Equal(expected, modify.Price, 2);
+        Assert.Equal(modify.Price, Tool(chart, id).Price);
     });
 }

@@ -207,7 +207,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
             textRect.Y += textYCorrection;
             textRect.X += textXCorrection;
 
-            DrawingHelpers.GraphicsDrawingExtensions.DrawRoundedRectangle(gr, Rectangle, CornerRadius, g.qf.냐(), drawnBackBrush, Color.Empty, drawnBorderPen, false, stringFormat, (Font)null, EdgeFilter, Point.Empty, 2, 0);
+            FigureDrawing.DrawFigure(gr, Rectangle, CornerRadius, g.qf.냐(), drawnBackBrush, Color.Empty, drawnBorderPen, false, stringFormat, (Font)null, EdgeFilter, Point.Empty, 2, 0);
 
             // With DrawTextOnHover set, the text shows only while the mouse is over it;
             // HightlightRequired does not show it.
