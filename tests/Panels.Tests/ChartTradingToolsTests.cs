@@ -138,8 +138,38 @@ public class ChartTradingToolsTests
         var tool = Tool(chart, id);
         Assert.Equal("넎낹", tool?.GetType().Name);
         Assert.Equal(99.5, tool.Price);
-        using var bitmap = Draw(chart);
-        Assert.True(tool.VisibleInCurrentView);
+        Draw(chart).Dispose();
+        // its plate (glyph, description, quantity, close button) is laid out on the order's row
+        var description = Plate(tool, "descriptionRectangle");
+        Assert.True(description.Width > 0);
+        Assert.InRange(description.Top + description.Height / 2, chart.MainWindow.PointsConverter.GetScreenY(99.5) - 4, chart.MainWindow.PointsConverter.GetScreenY(99.5) + 4);
+    });
+
+    // An order with a stop-loss and a take-profit shows its SL and TP tools (the SL/TP tool) at the brackets' prices,
+    // beside the order's tool, and they draw.
+    [Fact]
+    public void An_orders_brackets_show_as_sl_and_tp_tools() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, _) = TradingChart("CTO3");
+        string id = vendor.WorkingOrder("CTO3", Side.Buy, 99.5, SlTpHolder.CreateSL(99.0, PriceMeasurement.Absolute), SlTpHolder.CreateTP(100.5));
+
+        var stopLoss = Tool(chart, id + "_SL");
+        var takeProfit = Tool(chart, id + "_TP");
+        Assert.Equal("SlTpTradingTool", stopLoss?.GetType().Name);
+        Assert.Equal("SlTpTradingTool", takeProfit?.GetType().Name);
+        Assert.Equal(99.0, stopLoss.Price);
+        Assert.Equal(100.5, takeProfit.Price);
+        var errors = new List<Exception>();
+        Action<ApplicationLoggerEvent> log = e => { if (e.Exception != null) lock (errors) errors.Add(e.Exception); };
+        Core.Instance.Loggers.NewLog += log;
+        Draw(chart).Dispose();
+        Core.Instance.Loggers.NewLog -= log;
+        Assert.DoesNotContain(errors, e => e.StackTrace?.Contains("SlTp") == true);
+        // the SL plate (its control button) is laid out on the stop's row
+        var button = stopLoss.GetType().GetField("controlButton", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(stopLoss)!;
+        var plate = (Rectangle)button.GetType().GetProperty("Rectangle")!.GetValue(button)!;
+        Assert.True(plate.Width > 0, plate.ToString());
+        Assert.InRange(plate.Top + plate.Height / 2, chart.MainWindow.PointsConverter.GetScreenY(99.0) - 4, chart.MainWindow.PointsConverter.GetScreenY(99.0) + 4);
     });
 
     // Dragging the order's plate down and letting go modifies the order's price through the core (the confirmation is
