@@ -1,0 +1,203 @@
+using System.Drawing;
+using System.Reflection;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.PresentationLayer.Renderers.Chart;
+
+namespace Panels.Tests;
+
+/// <summary>The chart trading tests' broker: minute bars around 100, one account, limit orders; a modify is taken as a
+/// broker takes it (the order comes back at its new prices).</summary>
+public class ChartTradingTestVendor : Vendor
+{
+    public const string VENDOR_NAME = "Chart trading vendor";
+    public const string ACCOUNT_ID = "CHT-ACCOUNT";
+    public readonly List<ModifyOrderRequestParameters> Modified = new();
+    private readonly Dictionary<string, MessageOpenOrder> orders = new();
+
+    public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
+
+    public override IList<MessageAccount> GetAccounts(CancellationToken token)
+        => new List<MessageAccount> { new() { AccountId = ACCOUNT_ID, AccountName = ACCOUNT_ID, Balance = 10000 } };
+
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType> { new LimitOrderType(TimeInForce.GTC) };
+
+    public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters request)
+    {
+        var to = request.ToTime == default || request.ToTime > DateTime.UtcNow ? DateTime.UtcNow : request.ToTime;
+        long step = Period.MIN1.Duration.Ticks;
+        var bars = new List<IHistoryItem>();
+        for (long n = Math.Max(request.FromTime.Ticks, to.AddHours(-2).Ticks) / step + 1; n * step < to.Ticks; n++)
+            bars.Add(new HistoryItemBar { TicksLeft = n * step, Open = 100, High = 102, Low = 98, Close = 100 + n % 5 * 0.2, Volume = 1 });
+        return bars;
+    }
+
+    public void AddSymbol(string id)
+        => this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.01, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.Last });
+
+    public string WorkingOrder(string symbolId, Side side, double price, SlTpHolder stopLoss = null, SlTpHolder takeProfit = null)
+    {
+        var message = new MessageOpenOrder(symbolId)
+        {
+            OrderId = "CT" + Guid.NewGuid().ToString("N")[..6], AccountId = ACCOUNT_ID, OrderTypeId = OrderType.Limit, Side = side, TotalQuantity = 1,
+            Price = price, TimeInForce = TimeInForce.GTC, Status = OrderStatus.Opened, LastUpdateTime = DateTime.UtcNow, StopLoss = stopLoss, TakeProfit = takeProfit
+        };
+        lock (this.orders)
+            this.orders[message.OrderId] = message;
+        this.PushMessage(message);
+        return message.OrderId;
+    }
+
+    public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
+    {
+        lock (this.Modified)
+            this.Modified.Add(parameters);
+        MessageOpenOrder message;
+        lock (this.orders)
+            message = this.orders[parameters.OrderId];
+        message.Price = parameters.Price;
+        message.StopLoss = parameters.StopLoss;
+        message.TakeProfit = parameters.TakeProfit;
+        message.LastUpdateTime = DateTime.UtcNow;
+        this.PushMessage(message);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+    }
+
+    public static Connection Connection()
+    {
+        _ = TestMarket.Connection;
+        var connection = Core.Instance.Connections.Connected.FirstOrDefault(c => c.VendorName == VENDOR_NAME);
+        if (connection != null)
+            return connection;
+        connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "chart trading", VendorName = VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        connection.Connect();
+        return connection;
+    }
+}
+
+// The chart's trading overlay (007's order tool 넎낹, its controller, the SL/TP tool SlTpTradingTool) on the chart panel's
+// chart (headless, opened as the host opens it) with a test vendor's symbol and account.
+public class ChartTradingToolsTests
+{
+    private static (Chart Chart, ChartTradingTestVendor Vendor, Symbol Symbol) TradingChart(string symbolId)
+    {
+        var connection = ChartTradingTestVendor.Connection();
+        var vendor = (ChartTradingTestVendor)connection.Vendor;
+        vendor.AddSymbol(symbolId);
+        var symbol = connection.BusinessObjects.GetSymbol(symbolId);
+        // opened as ChartPanelClassTests.OpenChart opens it, on a window of 600x400
+        var application = TradingPlatform.PresentationLayer.Plugins.Application.Instance;
+        typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null);
+        typeof(TradingPlatform.PresentationLayer.Plugins.Application).GetProperty("Instance")!.SetValue(null, application);
+        var panel = Assert.IsType<ChartPanel.ChartPanel>(PanelTests.FindPanels()["ChartPanel"].CreatePlugin());
+        panel.Window = DispatchProxy.Create<TradingPlatform.PresentationLayer.Plugins.INativeWindow, DomSurfaceChartTests.SizedHeadless>();
+        panel.Initialize();
+        panel.Populate(new TradingPlatform.PresentationLayer.Plugins.PluginParameters { { TradingPlatform.PresentationLayer.Plugins.PluginSettingsPredefinedKeys.SymbolParameter, symbol } });
+        var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
+        chart.Model.Account = connection.BusinessObjects.Accounts.First(a => a.Id == ChartTradingTestVendor.ACCOUNT_ID);
+        ChartPanelClassTests.Loaded(chart, s => s.HistoricalDataCount > 0);
+        return (chart, vendor, symbol);
+    }
+
+    private static TradingToolViewBase Tool(Chart chart, string id)
+        => chart.EvnorixChartTradingToolsRenderer.AllTools.OfType<TradingToolViewBase>().FirstOrDefault(t => t.ID == id);
+
+    private static Bitmap Draw(Chart chart)
+    {
+        chart.OnResize();
+        var bitmap = new Bitmap(600, 400);
+        using var graphics = Graphics.FromImage(bitmap);
+        typeof(Chart).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(chart, [graphics]);
+        return bitmap;
+    }
+
+    /// <summary>The mouse on the chart's trading overlay: the chart's own event arguments (its window under the point)
+    /// handed to the trading renderer's handlers.</summary>
+    private static void Mouse(Chart chart, string handler, int x, int y)
+    {
+        var args = chart.ImproveArgs(new TradingPlatform.BusinessLayer.Native.NativeMouseEventArgs(TradingPlatform.BusinessLayer.Native.NativeMouseButtons.Left, 1, x, y, 0));
+        typeof(ChartTradingToolsRenderer).GetMethod("ProcessMouse" + handler)!.Invoke(chart.EvnorixChartTradingToolsRenderer, [args]);
+    }
+
+    /// <summary>Where the order tool drew a part of its plate (a field of its controller: its description…).</summary>
+    private static Rectangle Plate(TradingToolViewBase tool, string part)
+    {
+        var controller = typeof(TradingToolViewBase).GetField("tradingObjectController", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(tool)!;
+        var field = controller.GetType().GetField(part, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(controller)!;
+        return (Rectangle)field.GetType().GetProperty("Rectangle")!.GetValue(field)!;
+    }
+
+    // A working order of the chart's symbol and account shows as the order tool at its price, drawn on the chart.
+    [Fact]
+    public void A_working_order_shows_as_an_order_tool() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, _) = TradingChart("CTO1");
+        string id = vendor.WorkingOrder("CTO1", Side.Buy, 99.5);
+
+        var tool = Tool(chart, id);
+        Assert.Equal("넎낹", tool?.GetType().Name);
+        Assert.Equal(99.5, tool.Price);
+        Draw(chart).Dispose();
+        // its plate (glyph, description, quantity, close button) is laid out on the order's row
+        var description = Plate(tool, "descriptionRectangle");
+        Assert.True(description.Width > 0);
+        Assert.InRange(description.Top + description.Height / 2, chart.MainWindow.PointsConverter.GetScreenY(99.5) - 4, chart.MainWindow.PointsConverter.GetScreenY(99.5) + 4);
+    });
+
+    // An order with a stop-loss and a take-profit shows its SL and TP tools (the SL/TP tool) at the brackets' prices,
+    // beside the order's tool, and they draw.
+    [Fact]
+    public void An_orders_brackets_show_as_sl_and_tp_tools() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, _) = TradingChart("CTO3");
+        string id = vendor.WorkingOrder("CTO3", Side.Buy, 99.5, SlTpHolder.CreateSL(99.0, PriceMeasurement.Absolute), SlTpHolder.CreateTP(100.5));
+
+        var stopLoss = Tool(chart, id + "_SL");
+        var takeProfit = Tool(chart, id + "_TP");
+        Assert.Equal("SlTpTradingTool", stopLoss?.GetType().Name);
+        Assert.Equal("SlTpTradingTool", takeProfit?.GetType().Name);
+        Assert.Equal(99.0, stopLoss.Price);
+        Assert.Equal(100.5, takeProfit.Price);
+        var errors = new List<Exception>();
+        Action<ApplicationLoggerEvent> log = e => { if (e.Exception != null) lock (errors) errors.Add(e.Exception); };
+        Core.Instance.Loggers.NewLog += log;
+        Draw(chart).Dispose();
+        Core.Instance.Loggers.NewLog -= log;
+        Assert.DoesNotContain(errors, e => e.StackTrace?.Contains("SlTp") == true);
+        // the SL plate (its control button) is laid out on the stop's row
+        var button = stopLoss.GetType().GetField("controlButton", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(stopLoss)!;
+        var plate = (Rectangle)button.GetType().GetProperty("Rectangle")!.GetValue(button)!;
+        Assert.True(plate.Width > 0, plate.ToString());
+        Assert.InRange(plate.Top + plate.Height / 2, chart.MainWindow.PointsConverter.GetScreenY(99.0) - 4, chart.MainWindow.PointsConverter.GetScreenY(99.0) + 4);
+    });
+
+    // Dragging the order's plate down and letting go modifies the order's price through the core (the confirmation is
+    // answered yes): the broker gets the price under the mouse, and the tool follows the order's update.
+    [Fact]
+    public void Dragging_the_order_tool_modifies_the_orders_price() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, symbol) = TradingChart("CTO2");
+        string id = vendor.WorkingOrder("CTO2", Side.Buy, 99.5);
+        var tool = Tool(chart, id);
+        Draw(chart).Dispose();
+        var plate = Plate(tool, "descriptionRectangle");
+        int x = plate.Left + plate.Width / 2, y = plate.Top + plate.Height / 2;
+        // the mouse enters the chart, presses on the plate, drags it 40 px down and lets go
+        typeof(ChartBase).GetMethod("OnNativeMouseEnter", BindingFlags.NonPublic | BindingFlags.Instance)!
+            .Invoke(chart, [new TradingPlatform.BusinessLayer.Native.NativeMouseEventArgs(TradingPlatform.BusinessLayer.Native.NativeMouseButtons.None, 0, x, y, 0)]);
+        Mouse(chart, "Move", x, y);
+        Mouse(chart, "Down", x, y);
+        foreach (int dy in new[] { 2, 10, 20, 30, 40 })
+            Mouse(chart, "Move", x, y + dy);
+        Mouse(chart, "Up", x, y + 40);
+        for (int i = 0; i < 100 && vendor.Modified.All(m => m.OrderId != id); i++)
+            Thread.Sleep(20);
+
+        var modify = Assert.Single(vendor.Modified, m => m.OrderId == id);
+        double expected = symbol.RoundPriceToTickSize(chart.MainWindow.PointsConverter.GetDataY(y + 40));
+        Assert.True(modify.Price < 99.5);
+        Assert.Equal(expected, modify.Price, 2);
+        Assert.Equal(modify.Price, Tool(chart, id).Price);
+    });
+}
