@@ -92,13 +92,6 @@ namespace 너
         /// <summary>Resets the last change.</summary>
         public void 낿() => this.ChangeSize = 0;
     }
-
-    internal static class 너냼
-    {
-        /// <summary>The ticks (of the custom tick size) in a price distance.</summary>
-        public static decimal 낒(Symbol symbol, double price, decimal distance, bool roundToTicks, double customTickSize)
-            => symbol.GetTicksCount(price, distance, roundToTicks, customTickSize);
-    }
 }
 
 namespace 난
