@@ -343,7 +343,7 @@ namespace 냣
             // distance from the press point.
             mouseDownLocation = e.Location;
 
-            if (!Rectangle.Contains(e.Location) || isResizing || e.Button != ScalperMouseButtons.Left)
+            if (!Rectangle.Contains(e.Location) || isResizing || e.Button != NativeMouseButtons.Left)
             {
                 return base.ProcessMouseDown(e);
             }
@@ -408,7 +408,7 @@ namespace 냣
 
             if (!isDragging)
             {
-                if (e.Button == ScalperMouseButtons.Left && !mouseDownLocation.IsEmpty)
+                if (e.Button == NativeMouseButtons.Left && !mouseDownLocation.IsEmpty)
                 {
                     if (Rectangle.Contains(mouseDownLocation))
                     {

@@ -48,7 +48,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Ticker renderer.
     /// </summary>
-    private 냤넄 tickerRenderer;
+    private TotalsRowRenderer tickerRenderer;
     /// <summary>
     /// Ask side column.
     /// </summary>
@@ -56,7 +56,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Ask side column.
     /// </summary>
-    private 냤냳 askTotalColumn;
+    private ScalperQuantityColumn askTotalColumn;
     /// <summary>
     /// Ask side bar column.
     /// </summary>
@@ -80,7 +80,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Bid side column.
     /// </summary>
-    private 냤냳 bidTotalColumn;
+    private ScalperQuantityColumn bidTotalColumn;
     /// <summary>
     /// Bid side bar column.
     /// </summary>
@@ -100,7 +100,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Fixed-width divider between the bid and ask columns.
     /// </summary>
-    private 냤낫 centerSeparator;
+    private ScalperSeparatorColumn centerSeparator;
     /// <summary>
     /// Renderer shown above the header, hidden by default.
     /// </summary>
@@ -213,7 +213,7 @@ public class MarketDepthControl : ScalperControlBase
         positionInfoRenderer.VisabilityChanged += LayoutRenderers;
 
         Renderers.Add(headerRenderer = new 냣낳(GeneralSettings));
-        headerRenderer.낿(OnHeaderChanged);
+        headerRenderer.Click += OnHeaderChanged; // mdcontrol: the header's reorder event (Click)
 
         Renderers.Add(topRenderer = new 냤냕(GeneralSettings, model) { Visible = false });
 
@@ -225,7 +225,7 @@ public class MarketDepthControl : ScalperControlBase
             {
                 Name = g.qf.냘냯()
             },
-            bidTotalColumn = new 냤냳(GeneralSettings, mdDataModel, ScalperDataItemType.Bid)
+            bidTotalColumn = new ScalperQuantityColumn(GeneralSettings, mdDataModel, ScalperDataItemType.Bid)
             {
                 Name = g.qf.냘냬()
             },
@@ -252,7 +252,7 @@ public class MarketDepthControl : ScalperControlBase
             {
                 Name = g.qf.냘낤()
             },
-            centerSeparator = new 냤낫(GeneralSettings, mdDataModel)
+            centerSeparator = new ScalperSeparatorColumn(GeneralSettings, mdDataModel)
             {
                 Name = g.qf.낟넋(),
                 낒낻냾 = false,
@@ -281,7 +281,7 @@ public class MarketDepthControl : ScalperControlBase
                     FormatFlags = StringFormatFlags.NoWrap
                 }
             },
-            askTotalColumn = new 냤냳(GeneralSettings, mdDataModel, ScalperDataItemType.Ask)
+            askTotalColumn = new ScalperQuantityColumn(GeneralSettings, mdDataModel, ScalperDataItemType.Ask)
             {
                 Name = g.qf.냘넎()
             },
@@ -319,7 +319,7 @@ public class MarketDepthControl : ScalperControlBase
 
         Renderers.Add(dataRenderer = new 넎냦(model) { 낒넑냂 = 너낸.낒냶낓 });
         dataRenderer.낒넑냬.AddRange(columnRenderers);
-        Renderers.Add(tickerRenderer = new 냤넄(GeneralSettings, model, columnRenderers));
+        Renderers.Add(tickerRenderer = new TotalsRowRenderer(GeneralSettings, model, columnRenderers));
 
         // This runs after the header receives the column list, because UpdateColumnSizes counts
         // columns through the header. Every column, hidden ones included, gets the same fraction,
