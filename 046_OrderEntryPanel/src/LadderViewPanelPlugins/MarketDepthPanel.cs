@@ -10,7 +10,7 @@ using TradingPlatform.PresentationLayer.Renderers;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingPlatform.PresentationLayer.Renderers.Scalper;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Controls;
-using WorkspacesPresenters.V2.Editors.CommonEditors.CustomTypePropertyEditor;
+// using WorkspacesPresenters.V2.Editors.CommonEditors.CustomTypePropertyEditor; -- mdcontrol: a namespace of the host (037), nothing of it used here
 
 namespace LadderViewPanelPlugins
 {
@@ -162,17 +162,17 @@ namespace LadderViewPanelPlugins
             SettingItemVisualGroup gLevel1BarSetitngs = new SettingItemVisualGroup(loc._("Level1 bar"), 40);
             // ModelSettings as a whole goes under Coloring first. The calls below then move
             // individual sub-items such as tick size and aggregation into View.
-            settings.ApplyVisualGroup(gColoringSettings, nameof(MarketDepthControl.ModelSettings));
-            settings.ApplyVisualGroup(gColoringSettings, nameof(MarketDepthControl.GridColor));
-            settings.ApplyVisualGroup(gColoringSettings, nameof(MarketDepthControl.BackColor));
-            settings.ApplyVisualGroup(gPositionBarSettings, nameof(MarketDepthControl.PositionInfoRenderer));
-            settings.ApplyVisualGroup(gViewSettings, nameof(MarketDepthControl.ModelSettings), nameof(MarketDepthControl.MarketDepthModelSettings.UseCustomTickSize));
-            settings.ApplyVisualGroup(gViewSettings, nameof(MarketDepthControl.ModelSettings), nameof(MarketDepthControl.MarketDepthModelSettings.CustomTickSize));
-            settings.ApplyVisualGroup(gViewSettings, nameof(MarketDepthControl.ModelSettings), nameof(MarketDepthControl.MarketDepthModelSettings.AggregateSizeByPrice));
-            settings.ApplyVisualGroup(gViewSettings, nameof(MarketDepthControl.GridType));
+            settings.ApplyVisualGroup(gColoringSettings, "ModelSettings"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gColoringSettings, "GridColor"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gColoringSettings, "BackColor"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gPositionBarSettings, "PositionInfoRenderer"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "UseCustomTickSize"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "CustomTickSize"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "AggregateSizeByPrice"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "GridType"); // mdcontrol: the setting names (nameof of another control generation)
             settings.ApplyVisualGroup(gViewSettings, "GeneralSettingsGroup", "ScalperGeneralSettings.MainTextFont");
             settings.ApplyVisualGroup(gViewSettings, "GeneralSettingsGroup", "RedrawDelayMs");
-            settings.ApplyVisualGroup(gViewSettings, nameof(ScalperHighLowRenderer) + "." + nameof(ScalperHighLowRenderer.Visible));
+            settings.ApplyVisualGroup(gViewSettings, "ScalperHighLowRenderer" + "." + "Visible"); // mdcontrol: the setting names (nameof of another control generation)
             settings.ApplyVisualGroup(gOrderEntrySettings, "ShowOE");
             settings.ApplyVisualGroup(gOrderEntrySettings, "OEQtyButtons");
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings");
@@ -192,7 +192,7 @@ namespace LadderViewPanelPlugins
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings", "actions", "cancelsell", "cancelsell.show");
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings", "actions", "cancellimit", "cancellimit.show");
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings", "actions", "cancelstop", "cancelstop.show");
-            settings.ApplyVisualGroup(gTimeSalesSettings, nameof(MarketDepthControl.ShowTS));
+            settings.ApplyVisualGroup(gTimeSalesSettings, "ShowTS"); // mdcontrol: the setting names (nameof of another control generation)
 
             // Every time-and-sales setting except the Table subgroup goes to the Time & Sales
             // group. Table is walked separately below so that its own children are grouped too.
@@ -299,7 +299,7 @@ namespace LadderViewPanelPlugins
                         {
                             Text = $"{contract.Name} ({contract.ExpirationDate:d})",
                             Enabled = !contract.Equals(CurrentSymbol),
-                            Action = _ => this.Rollover(new RolloverParameters { SymbolsMap = new Dictionary<Symbol, Symbol> { [this.CurrentSymbol] = contract } }),
+                            Action = _ => this.Rollover(new RolloverParameters { SymbolsMap = new Dictionary<Symbol, Symbol> { [this.CurrentSymbol] = contract } }, System.Threading.CancellationToken.None),
                         }).ToList();
                     }
                 });
