@@ -25,7 +25,7 @@ namespace LadderViewPanelPlugins
             // Panel preset before it is handed to the plugin info.
             NativeWindowParameters windowParameters = NativeWindowParameters.Panel;
             windowParameters.AllowDrop = true;
-            windowParameters.BrowserUsageType = BrowserUsageType.Embedded;
+            windowParameters.BrowserUsageType = BrowserUsageType.None; // mdcontrol: was Embedded; the panel draws its own caption (ScalperLikePanelBase lays out CaptionRenderer, which Plugin makes only for None)
             return new()
             {
                 Name = nameof(MarketDepthPanel),

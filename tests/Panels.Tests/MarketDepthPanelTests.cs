@@ -1,0 +1,69 @@
+using System.Drawing;
+using System.Reflection;
+using LadderViewPanelPlugins;
+using Platform.Renderers.LadderView.Model;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Renderers.LadderView.Model;
+using TradingPlatform.PresentationLayer.Renderers.Scalper;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Controls;
+
+namespace Panels.Tests;
+
+// 046's market depth panel (Level 2) on 007's MarketDepthControl (h/mdcontrol, wave 4).
+public class MarketDepthPanelTests
+{
+    private static (ScalperTestVendor Vendor, Symbol Symbol) Market(string id)
+    {
+        _ = TestMarket.Connection;
+        var connection = Core.Instance.Connections.Connected.FirstOrDefault(c => c.Name == "market depth panel");
+        if (connection == null)
+        {
+            connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+            { Name = "market depth panel", VendorName = ScalperTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+            connection.Connect();
+        }
+        var vendor = (ScalperTestVendor)connection.Vendor;
+        vendor.SendSymbol(id);
+        return (vendor, connection.BusinessObjects.GetSymbol(id));
+    }
+
+    // The market depth panel opens on a symbol of a test vendor: its MarketDepthControl follows the symbol's book (ask
+    // rows from the best ask up, bid rows from the best bid down, side totals) and draws them in its columns.
+    [Fact]
+    public void The_market_depth_panel_shows_the_symbols_book() => ChartPanelClassTests.Branded(() =>
+    {
+        Headless.Settings.TryAdd("AbbreviateVolumes", false);
+        var (vendor, symbol) = Market("MDP1");
+        vendor.SendBook("MDP1", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
+        var application = Application.Instance; // the fonts, as a first chart loads them (ChartPanelClassTests.OpenChart)
+        typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null);
+        typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, application);
+        var panel = Assert.IsType<MarketDepthPanel>(PanelTests.FindPanels()["MarketDepthPanel"].CreatePlugin());
+        panel.Window = DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(); // 600x400 controls
+        panel.Initialize();
+        panel.Populate(new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, symbol } });
+        var control = Assert.IsType<MarketDepthControl>(typeof(ScalperLikePanelBase).GetField("ScalperControlBase", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel));
+        var model = Assert.IsType<MDDataModel>(typeof(ScalperControlBase).GetField("model", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(control));
+        Assert.Same(symbol, model.Symbol);
+
+        var errors = new List<Exception>();
+        Action<ApplicationLoggerEvent> log = e => { if (e.Exception != null) lock (errors) errors.Add(e.Exception); };
+        Core.Instance.Loggers.NewLog += log;
+        control.OnResize();
+        for (int i = 0; i < 100 && model.AskItems.Count < 3; i++)
+            Thread.Sleep(50);
+
+        Assert.Equal([100, 100.5, 101], model.AskItems.Select(r => r.Price));
+        Assert.Equal([2, 4, 9], model.AskItems.Select(r => r.Size));
+        Assert.Equal([99.5, 99], model.BidItems.Select(r => r.Price));
+        Assert.Equal(15, model.AsksTotal);
+        Assert.Equal(10, model.BidsTotal);
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(MarketDepthControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        Core.Instance.Loggers.NewLog -= log;
+        panel.Dispose();
+        Assert.Empty(errors);
+    });
+}
