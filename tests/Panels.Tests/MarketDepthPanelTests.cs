@@ -13,6 +13,29 @@ namespace Panels.Tests;
 // 046's market depth panel (Level 2) on 007's MarketDepthControl (h/mdcontrol, wave 4).
 public class MarketDepthPanelTests
 {
+    /// <summary>The host with a selected theme whose colours are all set (the headless host's theme has none).</summary>
+    public class ThemedApplication : DispatchProxy
+    {
+        public IApplication Inner;
+        private readonly IThemesManager themes = DispatchProxy.Create<IThemesManager, ThemedHeadless>();
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+            => targetMethod.Name == "get_Themes" ? this.themes : targetMethod.Invoke(this.Inner, args);
+    }
+
+    /// <summary>A themes manager and its theme: every colour is gray, every other member as the headless host.</summary>
+    public class ThemedHeadless : Headless
+    {
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+        {
+            if (targetMethod.ReturnType == typeof(Color))
+                return Color.Gray;
+            if (targetMethod.Name == "get_SelectedTheme")
+                return DispatchProxy.Create<ITheme, ThemedHeadless>();
+            return base.Invoke(targetMethod, args);
+        }
+    }
+
     private static (ScalperTestVendor Vendor, Symbol Symbol) Market(string id)
     {
         _ = TestMarket.Connection;
@@ -35,8 +58,11 @@ public class MarketDepthPanelTests
     {
         Headless.Settings.TryAdd("AbbreviateVolumes", false);
         var (vendor, symbol) = Market("MDP1");
+        vendor.SendQuote("MDP1", 99.5, 100);
         vendor.SendBook("MDP1", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
-        var application = Application.Instance; // the fonts, as a first chart loads them (ChartPanelClassTests.OpenChart)
+        var themed = DispatchProxy.Create<IApplication, ThemedApplication>();
+        ((ThemedApplication)(object)themed).Inner = Application.Instance;
+        var application = themed; // the fonts, as a first chart loads them (ChartPanelClassTests.OpenChart)
         typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null);
         typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, application);
         var panel = Assert.IsType<MarketDepthPanel>(PanelTests.FindPanels()["MarketDepthPanel"].CreatePlugin());

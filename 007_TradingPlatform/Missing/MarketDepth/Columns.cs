@@ -17,7 +17,7 @@ namespace 냤
     /// </summary>
     internal abstract class MDValueColumn : ScalperMarketDepthColumn
     {
-        private StringFormat valueFormat;
+        protected StringFormat valueFormat;
 
         protected MDValueColumn(ScalperGeneralSettings generalSettings, MDDataModel model, ScalperDataItemType type)
             : base(generalSettings, model, type)
@@ -140,8 +140,8 @@ namespace 냤
 
     /// <summary>
     /// Bar column: each level's size as a bar, its length relative to the largest size shown on either side, growing
-    /// from the centre divider (bids to the left, asks to the right), with the size written on it; its total is the
-    /// side's total size (shortened when <see cref="낒낔냚"/> is set).
+    /// from the centre divider (bids to the left, asks to the right), with the size written on it at the divider's side;
+    /// its total (drawn with <see cref="냤냼.TotalAlignment"/>) is the side's total size (shortened when <see cref="낒낔냚"/> is set).
     /// </summary>
     internal class 냤넋 : MDValueColumn
     {
@@ -190,7 +190,7 @@ namespace 냤
                 gr.DrawLine(item.separatorPen, rect.X, rect.Bottom - 1, rect.Right, rect.Bottom - 1);
 
             using (var fore = new SolidBrush(item.FontColor))
-                gr.DrawString(GetText(item), 낒넑낤.MainTextFont, fore, rect, TotalAlignment);
+                gr.DrawString(GetText(item), 낒넑낤.MainTextFont, fore, rect, valueFormat);
         }
 
         public override void OnThemeChanged()
