@@ -3,6 +3,7 @@ using System.Reflection;
 using LadderViewPanelPlugins;
 using Platform.Renderers.LadderView.Model;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.LadderView.Model;
 using TradingPlatform.PresentationLayer.Renderers.Scalper;
@@ -51,32 +52,40 @@ public class MarketDepthPanelTests
         return (vendor, connection.BusinessObjects.GetSymbol(id));
     }
 
-    // The market depth panel opens on a symbol of a test vendor: its MarketDepthControl follows the symbol's book (ask
-    // rows from the best ask up, bid rows from the best bid down, side totals) and draws them in its columns.
-    [Fact]
-    public void The_market_depth_panel_shows_the_symbols_book() => ChartPanelClassTests.Branded(() =>
+    private static (MarketDepthPanel Panel, MarketDepthControl Control, MDDataModel Model) Open(Symbol symbol)
     {
         Headless.Settings.TryAdd("AbbreviateVolumes", false);
-        var (vendor, symbol) = Market("MDP1");
-        vendor.SendQuote("MDP1", 99.5, 100);
-        vendor.SendBook("MDP1", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
         var themed = DispatchProxy.Create<IApplication, ThemedApplication>();
         ((ThemedApplication)(object)themed).Inner = Application.Instance;
-        var application = themed; // the fonts, as a first chart loads them (ChartPanelClassTests.OpenChart)
+        // the fonts, as a first chart loads them (ChartPanelClassTests.OpenChart)
         typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null);
-        typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, application);
+        typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, themed);
         var panel = Assert.IsType<MarketDepthPanel>(PanelTests.FindPanels()["MarketDepthPanel"].CreatePlugin());
         panel.Window = DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(); // 600x400 controls
         panel.Initialize();
         panel.Populate(new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, symbol } });
         var control = Assert.IsType<MarketDepthControl>(typeof(ScalperLikePanelBase).GetField("ScalperControlBase", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel));
-        var model = Assert.IsType<MDDataModel>(typeof(ScalperControlBase).GetField("model", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(control));
-        Assert.Same(symbol, model.Symbol);
+        control.OnResize();
+        return (panel, control, Assert.IsType<MDDataModel>(typeof(ScalperControlBase).GetField("model", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(control)));
+    }
 
+    private static object Field(MarketDepthControl control, string name)
+        => typeof(MarketDepthControl).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(control);
+
+    // The market depth panel opens on a symbol of a test vendor: its MarketDepthControl follows the symbol's book (ask
+    // rows from the best ask up, bid rows from the best bid down, side totals) and draws them in its columns. (The panel
+    // asked for an embedded browser, so it had no caption renderer and failed on opening.)
+    [Fact]
+    public void The_market_depth_panel_shows_the_symbols_book() => ChartPanelClassTests.Branded(() =>
+    {
+        var (vendor, symbol) = Market("MDP1");
+        vendor.SendQuote("MDP1", 99.5, 100);
+        vendor.SendBook("MDP1", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
         var errors = new List<Exception>();
         Action<ApplicationLoggerEvent> log = e => { if (e.Exception != null) lock (errors) errors.Add(e.Exception); };
         Core.Instance.Loggers.NewLog += log;
-        control.OnResize();
+        var (panel, control, model) = Open(symbol);
+        Assert.Same(symbol, model.Symbol);
         for (int i = 0; i < 100 && model.AskItems.Count < 3; i++)
             Thread.Sleep(50);
 
@@ -91,5 +100,26 @@ public class MarketDepthPanelTests
         Core.Instance.Loggers.NewLog -= log;
         panel.Dispose();
         Assert.Empty(errors);
+    });
+
+    // The header's column menu shows a hidden column (the bid prices); the visible columns (but the 2 px divider) share
+    // the width again, a fifth each.
+    [Fact]
+    public void The_header_menu_shows_a_hidden_column_and_the_columns_fill_the_width() => ChartPanelClassTests.Branded(() =>
+    {
+        var (_, symbol) = Market("MDP2");
+        var (panel, control, _) = Open(symbol);
+        var header = (ScalperRendererBase)Field(control, "headerRenderer");
+        var price = (ScalperRendererBase)Field(control, "bidPriceColumn");
+        Assert.False(price.Visible);
+
+        var item = header.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, 10, 10, 0)).Single(i => i.Text == "{냤넆.Bid}");
+        item.Checked = true;
+        item.Action(item);
+
+        var columns = ((System.Collections.IEnumerable)Field(control, "columnRenderers")).Cast<ScalperRendererBase>().Where(c => c.Visible).ToList();
+        Assert.True(price.Visible);
+        Assert.Equal([120, 120, 120, 2, 120, 120], columns.Select(c => c.Rectangle.Width));
+        panel.Dispose();
     });
 }
