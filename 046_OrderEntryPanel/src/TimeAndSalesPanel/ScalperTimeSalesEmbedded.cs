@@ -4,10 +4,10 @@ using System.Collections.Generic;
 using System.Drawing;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
-using TradingPlatform.PresentationLayer.Renderers.MenuFlyout;
+// using TradingPlatform.PresentationLayer.Renderers.MenuFlyout; -- mdcontrol: absent namespace, nothing of it used here
 using TradingPlatform.PresentationLayer.Renderers.Table;
-using Color = TradingPlatform.PresentationLayer.Plugins.NativeColor;
-using Rectangle = TradingPlatform.PresentationLayer.Plugins.NativeRectangle;
+// using Color = TradingPlatform.PresentationLayer.Plugins.NativeColor; -- mdcontrol: absent types, the aliases are unused
+// using Rectangle = TradingPlatform.PresentationLayer.Plugins.NativeRectangle;
 using OpenTelemetry.Trace;
 using static TimeAndSalesPanel.TimeAndSales;
 
