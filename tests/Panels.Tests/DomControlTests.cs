@@ -181,11 +181,7 @@ public class DomControlTests
         var account = connection.Value.BusinessObjects.Accounts.Single();
         Headless.InstallApplication();
         InstallFonts();
-        // the panel's info asks for a browser window; the ladder base lays out its caption renderer, which the window makes
-        // for panels without one (a headless window has no browser): asked so here
-        var info = PanelTests.FindPanels()["LadderViewPanel"];
-        info.WindowParameters.BrowserUsageType = BrowserUsageType.None;
-        var panel = Assert.IsType<LadderViewPanelPlugins.LadderViewPanel>(info.CreatePlugin());
+        var panel = Assert.IsType<LadderViewPanelPlugins.LadderViewPanel>(PanelTests.FindPanels()["LadderViewPanel"].CreatePlugin());
         panel.Window = DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>();
         panel.Initialize();
         panel.Populate(null);

@@ -100,12 +100,12 @@ namespace LadderViewPanelPlugins
 
         public static PluginInfo GetInfo()
         {
-            // The shared panel parameters are adjusted to allow drop and browser JS objects before
-            // being handed to the plugin info.
+            // The shared panel parameters are adjusted to allow drop, without a browser (the panel draws its own
+            // caption), before being handed to the plugin info.
             var nativeWindowParameters = NativeWindowParameters.Panel;
 
             nativeWindowParameters.AllowDrop = true;
-            nativeWindowParameters.BrowserUsageType = BrowserUsageType.WITH_JS_OBJECTS;
+            nativeWindowParameters.BrowserUsageType = BrowserUsageType.None;
 
             return new PluginInfo()
             {
