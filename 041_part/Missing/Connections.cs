@@ -49,6 +49,12 @@ namespace HuobiGlobalFullVendor
         /// <summary>The query name of the instrument in the candle request.</summary>
         public virtual string KlineSymbolParameter => "contract_code";
 
+        /// <summary>The derivative markets' private routes begin with this ("account_info", "order", "cancel"...).</summary>
+        public virtual string PrivatePathPrefix => null;
+
+        /// <summary>The body name of the instrument in a derivative cancel or open-orders request.</summary>
+        public virtual string OrderKeyParameter => "contract_code";
+
         public HuobiMarketStream Stream { get; private set; }
 
         public JToken Get(string path, IEnumerable<KeyValuePair<string, string>> query, CancellationToken token)
@@ -77,6 +83,28 @@ namespace HuobiGlobalFullVendor
                 throw new HuobiApiException(envelope?.ErrorMessage ?? (string)json["err_msg"] ?? $"{(int)response.StatusCode} {response.ReasonPhrase}");
 
             return json;
+        }
+
+        /// <summary>
+        /// A signed request: the key, method, version and time join the query, the part's signer signs method, host,
+        /// path and the sorted query with the secret, and the signature is added last.
+        /// </summary>
+        public JToken SendSigned(HttpMethod method, string path, HuobiGlobalParametersCollection query, object body, CancellationToken token)
+        {
+            var parameters = new HuobiGlobalParametersCollection(query)
+                .AddParam("AccessKeyId", Endpoint.ApplicationId)
+                .AddParam("SignatureMethod", "HmacSHA256")
+                .AddParam("SignatureVersion", "2")
+                .AddParam("Timestamp", Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss"));
+            var url = new Uri(Endpoint.RestUri, path);
+            var signed = parameters.BuildParams();
+            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.AccessToken, method.Method, url.Authority, url.AbsolutePath, signed);
+
+            using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
+            if (method == HttpMethod.Post)
+                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
+            using var response = http.SendAsync(request, token).GetAwaiter().GetResult();
+            return Read(response, token);
         }
 
         public void OpenStream(CancellationToken token)
@@ -115,6 +143,9 @@ namespace HuobiGlobalFullVendor
         public override string SymbolsPath => "api/v1/contract_contract_info";
         public override string KlinePath => "market/history/kline";
         public override string KlineSymbolParameter => "symbol";
+        public override string PrivatePathPrefix => "api/v1/contract_";
+        /// <summary>Futures orders are cancelled and listed by the coin ("BTC").</summary>
+        public override string OrderKeyParameter => "symbol";
     }
 
     internal class HuobiApisConnection : HuobiConnectionBase
@@ -123,6 +154,7 @@ namespace HuobiGlobalFullVendor
         public override HuobiMarket Market => HuobiMarket.LinearSwap;
         public override string SymbolsPath => "linear-swap-api/v1/swap_contract_info";
         public override string KlinePath => "linear-swap-ex/market/history/kline";
+        public override string PrivatePathPrefix => "linear-swap-api/v1/swap_";
     }
 
     internal class HuobiApiiConnection : HuobiConnectionBase
@@ -131,37 +163,16 @@ namespace HuobiGlobalFullVendor
         public override HuobiMarket Market => HuobiMarket.InverseSwap;
         public override string SymbolsPath => "swap-api/v1/swap_contract_info";
         public override string KlinePath => "swap-ex/market/history/kline";
+        public override string PrivatePathPrefix => "swap-api/v1/swap_";
     }
 
-    /// <summary>The spot connection with the keys: signed private REST requests.</summary>
+    /// <summary>The spot connection with the keys: signed private REST requests (the base's SendSigned).</summary>
     internal class HuobiTradingApiConnection : HuobiApiConnection
     {
         public HuobiTradingApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
-
-        /// <summary>
-        /// A signed request: the key, method, version and time join the query, the part's signer signs method, host,
-        /// path and the sorted query with the secret, and the signature is added last.
-        /// </summary>
-        public JToken SendSigned(HttpMethod method, string path, HuobiGlobalParametersCollection query, object body, CancellationToken token)
-        {
-            var parameters = new HuobiGlobalParametersCollection(query)
-                .AddParam("AccessKeyId", Endpoint.ApplicationId)
-                .AddParam("SignatureMethod", "HmacSHA256")
-                .AddParam("SignatureVersion", "2")
-                .AddParam("Timestamp", Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss"));
-            var url = new Uri(Endpoint.RestUri, path);
-            var signed = parameters.BuildParams();
-            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.AccessToken, method.Method, url.Authority, url.AbsolutePath, signed);
-
-            using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
-            if (method == HttpMethod.Post)
-                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
-            using var response = http.SendAsync(request, token).GetAwaiter().GetResult();
-            return Read(response, token);
-        }
     }
 
-    /// <summary>The derivative connections with the keys (the keys are kept; these markets run market data here).</summary>
+    /// <summary>The derivative connections with the keys: signed private routes of the market (the base's SendSigned).</summary>
     internal class HuobiTradingApifConnection : HuobiApifConnection
     {
         public HuobiTradingApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }

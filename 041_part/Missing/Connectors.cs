@@ -289,7 +289,7 @@ namespace HuobiGlobalFullVendor
     }
 
     /// <summary>The three derivative markets: contract lists, bbo with [price, size] pairs, trades, candles by range.</summary>
-    internal abstract class HuobiDerivativeConnector : AbstractConnector
+    internal abstract partial class HuobiDerivativeConnector : AbstractConnector
     {
         protected HuobiDerivativeConnector(HuobiConnectionBase connection) : base(connection) { }
 

@@ -1,8 +1,10 @@
 // The trading connectors the entry vendor's advanced mode creates (HuobiSpotTradingConnector and the three
 // derivative forms) were absent; written from their callers. The spot one adds the signed private REST API of the
 // exchange's spot account: accounts, balances, open orders, limit/market place and cancel (the part's
-// HuobiSpotOrderType/HuobiSpotOrderState name the wire values). The derivative forms keep their keys and serve
-// market data: the part's derivative trading (HuobiGlobalFullVendorBase and its clients) stands on absent types.
+// HuobiSpotOrderType/HuobiSpotOrderState name the wire values) and its private order stream (fills and the
+// exchange's cancels reach the core). The derivative forms trade their market through the signed derivative routes
+// (DerivativeTrading.cs): the part's own derivative trading (HuobiGlobalFullVendorBase and its clients) stands on
+// absent types.
 using System.Globalization;
 using System.Net.Http;
 using HuobiGlobalFullVendor.API;
@@ -214,15 +216,36 @@ namespace HuobiGlobalFullVendor
     internal class HuobiFuturesTradingConnector : HuobiFuturesConnector
     {
         public HuobiFuturesTradingConnector(HuobiTradingApifConnection connection) : base(connection) { }
+
+        public override IList<MessageAccount> GetAccounts(CancellationToken token) => LoadDerivativeAccounts(token);
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
     }
 
     internal class HuobiSwapTradingConnector : HuobiSwapConnector
     {
         public HuobiSwapTradingConnector(HuobiTradingApisConnection connection) : base(connection) { }
+
+        public override IList<MessageAccount> GetAccounts(CancellationToken token) => LoadDerivativeAccounts(token);
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
     }
 
     internal class HuobiSwapReverseTradingConnector : HuobiSwapReverseConnector
     {
         public HuobiSwapReverseTradingConnector(HuobiTradingApiiConnection connection) : base(connection) { }
+
+        public override IList<MessageAccount> GetAccounts(CancellationToken token) => LoadDerivativeAccounts(token);
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
     }
 }

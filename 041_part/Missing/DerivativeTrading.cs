@@ -1,0 +1,172 @@
+// The derivative markets' trading in advanced mode, absent from the part (its derivative trading vendor and API
+// clients stand on absent obfuscated types; their REST members are empty defaults), written from the callers: the
+// composite HuobiTradingConnectors asks each connector for accounts, positions, open orders, place and cancel. The
+// routes are the market's signed private REST API (the connection's PrivatePathPrefix: "account_info",
+// "position_info", "openorders", "order", "cancel", all POST with a JSON body). The part's DerivativePosition,
+// OrderIdResponse (the place answer) and PlaceOrderResponse (the cancel answer: "errors" and "successes") read them.
+using System.Collections.Concurrent;
+using System.Net.Http;
+using HuobiGlobalFullVendor.API;
+using HuobiGlobalFullVendor.Derivatives;
+using Newtonsoft.Json.Linq;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace HuobiGlobalFullVendor
+{
+    internal abstract partial class HuobiDerivativeConnector
+    {
+        /// <summary>The contract of each order placed or listed, for its cancel.</summary>
+        private readonly ConcurrentDictionary<string, string> orderSymbols = new();
+        private long tradingRequestId;
+
+        private JToken PrivatePost(string route, Dictionary<string, object> body, CancellationToken token) =>
+            Connection.SendSigned(HttpMethod.Post, Connection.PrivatePathPrefix + route, null, body ?? new Dictionary<string, object>(), token)["data"];
+
+        /// <summary>The margin account an answer's item belongs to: swaps keep one per contract, futures one per coin.</summary>
+        private string AccountKey(JToken item) => Connection.OrderKeyParameter == "symbol" ? (string)item["symbol"] : (string)item["contract_code"] ?? (string)item["symbol"];
+
+        private string AccountIdOf(JToken item) => Connection.Market + ":" + AccountKey(item);
+
+        /// <summary>The value of the connection's OrderKeyParameter for a contract: its code, or its coin for futures.</summary>
+        private string OrderKey(string symbolId) => Connection.OrderKeyParameter == "symbol" && instruments.TryGetValue(symbolId, out var instrument)
+            ? instrument.BaseAsset
+            : symbolId;
+
+        protected static IList<OrderType> DerivativeOrderTypes() => new List<OrderType>
+        {
+            new LimitOrderType(TimeInForce.GTC),
+            new MarketOrderType(TimeInForce.IOC)
+        };
+
+        protected IList<MessageAccount> LoadDerivativeAccounts(CancellationToken token) =>
+            (PrivatePost("account_info", null, token) ?? new JArray()).Select(item => new MessageAccount
+            {
+                AccountId = AccountIdOf(item),
+                AccountName = Connection.Market + " " + AccountKey(item),
+                AssetId = ((string)(item["margin_asset"] ?? item["symbol"])).ToUpperInvariant(),
+                Balance = (double)item["margin_balance"]
+            }).ToList();
+
+        protected IList<MessageOpenPosition> LoadDerivativePositions(CancellationToken token) =>
+            (PrivatePost("position_info", null, token) ?? new JArray())
+            .Select(item => (Item: item, Position: item.ToObject<DerivativePosition>()))
+            .Where(p => p.Position.IsActive)
+            .Select(p => new MessageOpenPosition(p.Position.ContractCode)
+            {
+                PositionId = p.Position.Id,
+                AccountId = AccountIdOf(p.Item),
+                Side = p.Position.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell,
+                Quantity = p.Position.Volume,
+                OpenPrice = p.Position.Price
+            }).ToList();
+
+        /// <summary>The open orders of every instrument key of the market (the route asks one at a time).</summary>
+        protected IList<MessageOpenOrder> LoadDerivativeOrders(CancellationToken token)
+        {
+            var result = new List<MessageOpenOrder>();
+            foreach (var key in instruments.Keys.Select(OrderKey).Distinct())
+            {
+                var data = PrivatePost("openorders", new Dictionary<string, object> { [Connection.OrderKeyParameter] = key }, token);
+                foreach (var item in data?["orders"] ?? new JArray())
+                {
+                    var order = new MessageOpenOrder((string)item["contract_code"])
+                    {
+                        OrderId = (string)item["order_id_str"] ?? (string)item["order_id"],
+                        AccountId = AccountIdOf(item),
+                        OrderTypeId = (string)item["order_price_type"] == "limit" ? OrderType.Limit : OrderType.Market,
+                        Side = (string)item["direction"] == "buy" ? Side.Buy : Side.Sell,
+                        Price = (double)item["price"],
+                        TotalQuantity = (double)item["volume"],
+                        FilledQuantity = (double?)item["trade_volume"] ?? 0,
+                        Status = (double?)item["trade_volume"] > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
+                        OriginalStatus = (string)item["status"],
+                        TimeInForce = TimeInForce.GTC,
+                        LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created_at"]).UtcDateTime
+                    };
+                    orderSymbols[order.OrderId] = order.SymbolId;
+                    result.Add(order);
+                }
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// A contract order: a limit order at its price, a market order at the opposite best price ("opponent"). It
+        /// opens a position, or closes the position named by PositionId; the leverage is the held position's (1 when
+        /// none is held), as the exchange refuses another while a position is open.
+        /// </summary>
+        protected TradingOperationResult PlaceDerivativeOrder(PlaceOrderRequestParameters parameters)
+        {
+            var id = Interlocked.Increment(ref tradingRequestId);
+            var isLimit = parameters.OrderTypeId == OrderType.Limit;
+            if (!isLimit && parameters.OrderTypeId != OrderType.Market)
+                return TradingOperationResult.CreateError(id, loc._("Order type is not supported"));
+            try
+            {
+                var held = (PrivatePost("position_info", new Dictionary<string, object> { ["contract_code"] = parameters.SymbolId }, parameters.CancellationToken) ?? new JArray())
+                    .Select(p => p.ToObject<DerivativePosition>()).FirstOrDefault(p => p.ContractCode == parameters.SymbolId && p.IsActive);
+                var body = new Dictionary<string, object>
+                {
+                    ["contract_code"] = parameters.SymbolId,
+                    ["volume"] = (long)parameters.Quantity,
+                    ["direction"] = parameters.Side == Side.Buy ? "buy" : "sell",
+                    ["offset"] = string.IsNullOrEmpty(parameters.PositionId) ? "open" : "close",
+                    ["lever_rate"] = held?.LeverRate ?? 1,
+                    ["order_price_type"] = isLimit ? "limit" : "opponent"
+                };
+                if (isLimit)
+                    body["price"] = parameters.Price;
+                var answer = PrivatePost("order", body, parameters.CancellationToken)?.ToObject<OrderIdResponse>();
+                if (answer?.IsSuccess != true)
+                    return TradingOperationResult.CreateError(id, loc._("The exchange returned no order id"));
+                orderSymbols[answer.OrderId] = parameters.SymbolId;
+                if (isLimit)
+                    PushMessage(new MessageOpenOrder(parameters.SymbolId)
+                    {
+                        OrderId = answer.OrderId,
+                        AccountId = Connection.Market + ":" + OrderKey(parameters.SymbolId),
+                        OrderTypeId = OrderType.Limit,
+                        Side = parameters.Side,
+                        Price = parameters.Price,
+                        TotalQuantity = (long)parameters.Quantity,
+                        TimeInForce = TimeInForce.GTC,
+                        Status = OrderStatus.Opened,
+                        LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
+                    });
+                return TradingOperationResult.CreateSuccess(id, answer.OrderId);
+            }
+            catch (Exception ex)
+            {
+                return TradingOperationResult.CreateError(id, ex.Message);
+            }
+        }
+
+        /// <summary>Cancels by id; the exchange answers the ids cancelled ("successes") and the refused ones ("errors").</summary>
+        protected TradingOperationResult CancelDerivativeOrder(CancelOrderRequestParameters parameters)
+        {
+            var id = Interlocked.Increment(ref tradingRequestId);
+            var symbolId = parameters.Order?.Symbol?.Id;
+            if (symbolId == null && !orderSymbols.TryGetValue(parameters.OrderId ?? string.Empty, out symbolId))
+                return TradingOperationResult.CreateError(id, loc._("Order not found"));
+            try
+            {
+                var answer = PrivatePost("cancel", new Dictionary<string, object>
+                {
+                    ["order_id"] = parameters.OrderId,
+                    [Connection.OrderKeyParameter] = OrderKey(symbolId)
+                }, parameters.CancellationToken)?.ToObject<PlaceOrderResponse>();
+                if (answer?.IsSuccess != true)
+                    return TradingOperationResult.CreateError(id, answer?.Errors?.FirstOrDefault()?.ErrorMessage ?? loc._("Order not cancelled"));
+                orderSymbols.TryRemove(parameters.OrderId, out _);
+                PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
+                return TradingOperationResult.CreateSuccess(id, parameters.OrderId);
+            }
+            catch (Exception ex)
+            {
+                return TradingOperationResult.CreateError(id, ex.Message);
+            }
+        }
+    }
+}
