@@ -9,6 +9,8 @@ namespace HuobiGlobalFullVendor
         public string Name { get; init; }
         public Uri RestUri { get; init; }
         public Uri WebSocketUri { get; init; }
+        /// <summary>The private (account) WebSocket; the spot market's only.</summary>
+        public Uri TradingWebSocketUri { get; init; }
         /// <summary>The "Access Key" (spot) or "Sender CompId" (derivatives) selector's value.</summary>
         public string KeyId { get; init; }
         /// <summary>The API access key (the "ApplicationId" setting); null in simple mode.</summary>
@@ -23,12 +25,14 @@ namespace HuobiGlobalFullVendor
     {
         public static string SpotRestUrl { get; set; } = "https://api.huobi.pro";
         public static string SpotWebSocketUrl { get; set; } = "wss://api.huobi.pro/ws";
+        /// <summary>The spot private stream (the part's HuobiGlobalConsts.SpotWebsocketUrl).</summary>
+        public static string SpotTradingWebSocketUrl { get; set; } = "wss://api.huobi.pro/ws/v2";
         public static string DerivativesRestUrl { get; set; } = "https://api.hbdm.com";
         /// <summary>The derivatives WebSocket host; each market adds its own path.</summary>
         public static string DerivativesWebSocketUrl { get; set; } = "wss://api.hbdm.com";
 
         public static HuobiEndpoint SpotURI(string name, string keyId, string applicationId, string accessToken) =>
-            Create(name, SpotRestUrl, SpotWebSocketUrl, keyId, applicationId, accessToken);
+            Create(name, SpotRestUrl, SpotWebSocketUrl, keyId, applicationId, accessToken, SpotTradingWebSocketUrl);
 
         public static HuobiEndpoint FuturesURI(string name, string keyId, string applicationId, string accessToken) =>
             Create(name, DerivativesRestUrl, DerivativesWebSocketUrl.TrimEnd('/') + "/ws", keyId, applicationId, accessToken);
@@ -39,8 +43,9 @@ namespace HuobiGlobalFullVendor
         public static HuobiEndpoint SwapInverseURI(string name, string keyId, string applicationId, string accessToken) =>
             Create(name, DerivativesRestUrl, DerivativesWebSocketUrl.TrimEnd('/') + "/swap-ws", keyId, applicationId, accessToken);
 
-        private static HuobiEndpoint Create(string name, string rest, string ws, string keyId, string applicationId, string accessToken) => new()
+        private static HuobiEndpoint Create(string name, string rest, string ws, string keyId, string applicationId, string accessToken, string tradingWs = null) => new()
         {
+            TradingWebSocketUri = tradingWs == null ? null : new Uri(tradingWs),
             Name = name,
             RestUri = new Uri(rest.TrimEnd('/') + "/"),
             WebSocketUri = new Uri(ws),

@@ -23,6 +23,7 @@ namespace HuobiGlobalFullVendor
         private readonly string accountSetting;
         private readonly HuobiTradingApiConnection trading;
         private long requestId;
+        private HuobiPrivateStream privateStream;
 
         public HuobiSpotTradingConnector(HuobiTradingApiConnection connection, string account) : base(connection)
         {
@@ -48,12 +49,75 @@ namespace HuobiGlobalFullVendor
                 if (chosen == null)
                     return ConnectionResult.CreateFail(loc._("Spot account not found"), null);
                 AccountId = (string)chosen["id"];
+
+                // The account's order events: fills and the exchange's cancels reach the core.
+                privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWebSocketUri, Connection.Endpoint.ApplicationId, Connection.Endpoint.AccessToken);
+                privateStream.Data += OnPrivateData;
+                privateStream.Connect(parameters.CancellationToken, 낰.낰냈.낻넁);
                 return result;
             }
             catch (Exception ex)
             {
-                Connection.CloseStream();
+                Disconnect();
                 return ConnectionResult.CreateFail(ex.Message, null);
+            }
+        }
+
+        public override void Disconnect()
+        {
+            privateStream?.Dispose();
+            privateStream = null;
+            base.Disconnect();
+        }
+
+        /// <summary>
+        /// An order event of the private stream: a fill ("trade") is the account's trade and leaves the order partly
+        /// filled or closes it when filled; a cancellation closes the order.
+        /// </summary>
+        private void OnPrivateData(string channel, JToken data)
+        {
+            if (!channel.StartsWith("orders#") || data == null)
+                return;
+            var orderId = (string)data["orderId"];
+            switch ((string)data["eventType"])
+            {
+                case "trade":
+                    var type = data["orderType"].ToObject<HuobiSpotOrderType>();
+                    var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
+                    var side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell;
+                    PushMessage(new MessageTrade
+                    {
+                        TradeId = (string)data["tradeId"],
+                        SymbolId = (string)data["symbol"],
+                        AccountId = AccountId,
+                        OrderId = orderId,
+                        OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
+                        Side = side,
+                        Price = double.Parse((string)data["tradePrice"], CultureInfo.InvariantCulture),
+                        Quantity = double.Parse((string)data["tradeVolume"], CultureInfo.InvariantCulture),
+                        DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                    });
+                    if ((string)data["orderStatus"] == "filled")
+                        PushMessage(new MessageCloseOrder { OrderId = orderId });
+                    else
+                        PushMessage(new MessageOpenOrder((string)data["symbol"])
+                        {
+                            OrderId = orderId,
+                            AccountId = AccountId,
+                            OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
+                            Side = side,
+                            Price = isLimit ? double.Parse((string)data["orderPrice"], CultureInfo.InvariantCulture) : double.NaN,
+                            TotalQuantity = double.Parse((string)data["orderSize"], CultureInfo.InvariantCulture),
+                            FilledQuantity = double.Parse((string)data["execAmt"], CultureInfo.InvariantCulture),
+                            Status = OrderStatus.PartiallyFilled,
+                            OriginalStatus = (string)data["orderStatus"],
+                            TimeInForce = TimeInForce.GTC,
+                            LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                        });
+                    break;
+                case "cancellation":
+                    PushMessage(new MessageCloseOrder { OrderId = orderId });
+                    break;
             }
         }
 
