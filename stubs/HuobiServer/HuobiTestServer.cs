@@ -10,7 +10,8 @@
 // method, host, path and the sorted query joined by SignatureSeparator. Orders are kept and worked: a limit order
 // reserves its funds until cancelled, a market order fills at the last trade price (a match result). WebSockets /ws, /linear-swap-ws,
 // /swap-ws: a ping on connect, sub/unsub of market.{symbol}.bbo and market.{symbol}.trade.detail with their replies,
-// then what the tests publish.
+// then what the tests publish. The account side (the spot private stream /ws/v2 and the derivatives' private routes)
+// is in HuobiPrivateServer.cs.
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
@@ -19,7 +20,7 @@ using ExchangeServers;
 
 namespace HuobiServer;
 
-public sealed class HuobiTestServer : LocalServer
+public sealed partial class HuobiTestServer : LocalServer
 {
     private const string TOPICS = "topics";
     private static readonly Dictionary<string, long> PeriodSeconds = new()
@@ -166,6 +167,11 @@ public sealed class HuobiTestServer : LocalServer
     protected override void OnConnected(WebSocketSession session)
     {
         session.State[TOPICS] = new HashSet<string>();
+        if (session.Path == PRIVATE_PATH)
+        {
+            OnPrivateConnected(session);
+            return;
+        }
         session.Send(new JsonObject { ["ping"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() }.ToJsonString());
     }
 
@@ -174,6 +180,11 @@ public sealed class HuobiTestServer : LocalServer
         var json = JsonNode.Parse(text) as JsonObject;
         if (json == null)
             return;
+        if (session.Path == PRIVATE_PATH)
+        {
+            OnPrivateMessage(session, json);
+            return;
+        }
         if (json["pong"] != null)
         {
             Interlocked.Increment(ref Pongs);
@@ -231,6 +242,8 @@ public sealed class HuobiTestServer : LocalServer
                 return Klines(request.QueryParameters);
             if (path.StartsWith("/v1/"))
                 return Private(request);
+            if (DerivativeRoutes.FirstOrDefault(r => path.StartsWith(r.Key)) is { Key: not null } route && request.Method == "POST")
+                return DerivativePrivate(request, route.Value, path[route.Key.Length..]);
             return new HttpResponseData(404, "{\"status\":\"error\",\"err-code\":\"not-found\",\"err-msg\":\"not found\"}");
         }
     }
@@ -371,20 +384,27 @@ public sealed class HuobiTestServer : LocalServer
             ["filled-amount"] = (isLimit ? 0 : amount).ToString(CultureInfo.InvariantCulture),
             ["created-at"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["state"] = isLimit ? "submitted" : "filled"
         };
+        if (!isLimit)
+            PushOrderEvent(orders[id], new JsonObject
+            {
+                ["eventType"] = "trade", ["tradePrice"] = price.ToString(CultureInfo.InvariantCulture), ["tradeVolume"] = amount.ToString(CultureInfo.InvariantCulture),
+                ["tradeId"] = id * 10 + 1, ["tradeTime"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["aggressor"] = true
+            });
         return Ok(JsonValue.Create(id.ToString()));
     }
 
     private HttpResponseData Cancel(string id)
     {
-        if (!long.TryParse(id, out var orderId) || !orders.TryGetValue(orderId, out var order) || (string)order["state"] != "submitted")
+        if (!long.TryParse(id, out var orderId) || !orders.TryGetValue(orderId, out var order) || (string)order["state"] is not ("submitted" or "partial-filled"))
             return Error("order-orderstate-error", "the order state is error");
         var symbol = spotSymbols.First(s => (string)s["symbol"] == (string)order["symbol"]);
-        var amount = double.Parse((string)order["amount"], CultureInfo.InvariantCulture);
+        var amount = double.Parse((string)order["amount"], CultureInfo.InvariantCulture) - double.Parse((string)order["filled-amount"], CultureInfo.InvariantCulture);
         var isBuy = ((string)order["type"]).StartsWith("buy-");
         var (currency, cost) = isBuy ? ((string)symbol["quote-currency"], amount * double.Parse((string)order["price"], CultureInfo.InvariantCulture)) : ((string)symbol["base-currency"], amount);
         balances[(currency, "frozen")] -= cost;
         balances[(currency, "trade")] = balances.GetValueOrDefault((currency, "trade")) + cost;
         order["state"] = "canceled";
+        PushOrderEvent(order, new JsonObject { ["eventType"] = "cancellation", ["lastActTime"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() });
         return Ok(JsonValue.Create(id));
     }
 

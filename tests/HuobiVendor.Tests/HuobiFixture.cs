@@ -37,6 +37,7 @@ public sealed class HuobiFixture : IDisposable
 
         Settings.SpotRestUrl = Server.RestUrl;
         Settings.SpotWebSocketUrl = Server.SpotStreamUrl;
+        Settings.SpotTradingWebSocketUrl = Server.SpotPrivateStreamUrl;
         Settings.DerivativesRestUrl = Server.RestUrl;
         Settings.DerivativesWebSocketUrl = Server.DerivativesStreamUrl;
     }

@@ -5,7 +5,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace HuobiVendor.Tests;
 
-public sealed class HuobiVendorTests : IClassFixture<HuobiFixture>
+public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
 {
     private readonly HuobiFixture fixture;
 
@@ -157,7 +157,7 @@ public sealed class HuobiVendorTests : IClassFixture<HuobiFixture>
             });
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
 
-            var trade = vendor.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1) }).Single();
+            var trade = vendor.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1) }).Single(t => t.OrderId == placed.OrderId);
             // The market order filled at the last trade price of the pair (99).
             Assert.Equal((placed.OrderId, "btcusdt", Side.Buy, OrderType.Market, 99d, 1d), (trade.OrderId, trade.SymbolId, trade.Side, trade.OrderTypeId, trade.Price, trade.Quantity));
         }

@@ -1,0 +1,126 @@
+using System.Collections.Concurrent;
+using HuobiGlobalFullVendor;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace HuobiVendor.Tests;
+
+/// <summary>Advanced mode's derivative trading and the spot private order stream, against the same server.</summary>
+public sealed partial class HuobiVendorTests
+{
+    private static readonly string Separator = global::HuobiGlobalVendor.ProtectedStrings.SignatureSeparator();
+
+    /// <summary>The composite advanced mode builds for the derivative markets, from the same builders.</summary>
+    private static HuobiTradingConnectors BuildDerivatives() => new(new ConnectionOptions(),
+        new HuobiFuturesTradingConnector(new HuobiTradingApifConnection(Settings.FuturesURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))),
+        new HuobiSwapTradingConnector(new HuobiTradingApisConnection(Settings.SwapLinearURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))));
+
+    private static PlaceOrderRequestParameters Order(string symbol, Side side, string type, double quantity, double price = double.NaN) => new()
+    {
+        SymbolId = symbol, Side = side, OrderTypeId = type, Quantity = quantity, Price = price, CancellationToken = CancellationToken.None
+    };
+
+    private (HuobiTradingConnectors Vendor, ConcurrentQueue<Message> Messages) Connected(HuobiTradingConnectors vendor)
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        var messages = new ConcurrentQueue<Message>();
+        vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
+        Assert.True(HuobiFixture.Connect(vendor).Success);
+        return (vendor, messages);
+    }
+
+    [Fact]
+    public void Derivatives_AccountsPositions_AndPlaceCancel()
+    {
+        fixture.Server.SetMargin("linear", "BTC-USDT", 1000);
+        var (vendor, messages) = Connected(BuildDerivatives());
+        try
+        {
+            var account = vendor.GetAccounts(CancellationToken.None).Single(a => a.AssetId == "USDT");
+            Assert.Equal(("LinearSwap:BTC-USDT", "USDT", 1000d), (account.AccountId, account.AssetId, account.Balance));
+
+            var placed = vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Limit, 10, 95));
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            var pending = vendor.GetPendingOrders(CancellationToken.None).Single();
+            Assert.Equal((placed.OrderId, "BTC-USDT", Side.Buy, 95d, 10d), (pending.OrderId, pending.SymbolId, pending.Side, pending.Price, pending.TotalQuantity));
+            Assert.Equal(TradingOperationResultStatus.Success, vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = placed.OrderId, CancellationToken = CancellationToken.None }).Status);
+            Assert.Empty(vendor.GetPendingOrders(CancellationToken.None));
+            Assert.Contains(messages.OfType<MessageCloseOrder>(), m => m.OrderId == placed.OrderId);
+
+            // A market order fills at the last trade into a long position.
+            fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 99.5, 1);
+            Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Market, 5)).Status);
+            var position = vendor.GetPositions(CancellationToken.None).Single();
+            Assert.Equal(("BTC-USDT", "LinearSwap:BTC-USDT", Side.Buy, 5d, 99.5), (position.SymbolId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
+        }
+        finally
+        {
+            vendor.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void SpotStream_FillsAndExchangeCancels_ReachTheCore()
+    {
+        var (vendor, messages) = Connected(HuobiFixture.BuildAdvanced());
+        try
+        {
+            var placed = vendor.PlaceOrder(Order("btcusdt", Side.Buy, OrderType.Limit, 2, 90));
+            fixture.Server.Fill(long.Parse(placed.OrderId), 0.5);
+            Assert.True(WaitFor(() => messages.OfType<MessageTrade>().Any()));
+            var trade = messages.OfType<MessageTrade>().Single();
+            Assert.Equal((placed.OrderId, "btcusdt", Side.Buy, 90d, 0.5), (trade.OrderId, trade.SymbolId, trade.Side, trade.Price, trade.Quantity));
+            Assert.True(WaitFor(() => messages.OfType<MessageOpenOrder>().Any(o => o.Status == OrderStatus.PartiallyFilled && o.FilledQuantity == 0.5)));
+
+            fixture.Server.Fill(long.Parse(placed.OrderId), 1.5);
+            Assert.True(WaitFor(() => messages.OfType<MessageCloseOrder>().Any(c => c.OrderId == placed.OrderId)));
+
+            var other = vendor.PlaceOrder(Order("btcusdt", Side.Buy, OrderType.Limit, 1, 80));
+            Assert.True(fixture.Server.ExchangeCancel(long.Parse(other.OrderId)));
+            Assert.True(WaitFor(() => messages.OfType<MessageCloseOrder>().Any(c => c.OrderId == other.OrderId)));
+        }
+        finally
+        {
+            vendor.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void SpotMarketOrder_IsClosedByItsFill_NotLeftOpen()
+    {
+        // The place pushes the order as opened; its fill on the private stream closes it in the core.
+        var (vendor, messages) = Connected(HuobiFixture.BuildAdvanced());
+        try
+        {
+            var placed = vendor.PlaceOrder(Order("btcusdt", Side.Buy, OrderType.Market, 0.1));
+            Assert.True(WaitFor(() => messages.OfType<MessageCloseOrder>().Any(c => c.OrderId == placed.OrderId)));
+        }
+        finally
+        {
+            vendor.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void Futures_OrdersAreCancelledByTheirCoin_AndMarginIsChecked()
+    {
+        fixture.Server.SetMargin("futures", "BTC", 1);
+        var (vendor, _) = Connected(BuildDerivatives());
+        try
+        {
+            // 100 contracts of 100 USD at 100 need 100 BTC of margin at leverage 1.
+            var refused = vendor.PlaceOrder(Order("BTC240628", Side.Sell, OrderType.Limit, 100, 100));
+            Assert.Equal(("Insufficient margin available.", TradingOperationResultStatus.Failure), (refused.Message, refused.Status));
+
+            var placed = vendor.PlaceOrder(Order("BTC240628", Side.Sell, OrderType.Limit, 1, 100));
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            Assert.Equal(TradingOperationResultStatus.Success, vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = placed.OrderId, CancellationToken = CancellationToken.None }).Status);
+            var again = vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = placed.OrderId, CancellationToken = CancellationToken.None });
+            Assert.Equal("Order not found", again.Message);
+        }
+        finally
+        {
+            vendor.Disconnect();
+        }
+    }
+}
