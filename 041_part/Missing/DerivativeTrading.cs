@@ -143,6 +143,26 @@ namespace HuobiGlobalFullVendor
             }
         }
 
+        /// <summary>
+        /// Closes a held position (its id is the part's DerivativePosition.Id: contract and LONG/SHORT) with an opposite
+        /// market order of the close quantity, or of the whole position.
+        /// </summary>
+        protected TradingOperationResult CloseDerivativePosition(ClosePositionRequestParameters parameters)
+        {
+            var position = LoadDerivativePositions(parameters.CancellationToken).FirstOrDefault(p => p.PositionId == parameters.PositionId);
+            if (position == null)
+                return TradingOperationResult.CreateError(parameters.RequestId, loc._("Position not found"));
+            return PlaceDerivativeOrder(new PlaceOrderRequestParameters
+            {
+                SymbolId = position.SymbolId,
+                Side = position.Side == Side.Buy ? Side.Sell : Side.Buy,
+                OrderTypeId = OrderType.Market,
+                Quantity = double.IsNaN(parameters.CloseQuantity) ? position.Quantity : parameters.CloseQuantity,
+                PositionId = position.PositionId,
+                CancellationToken = parameters.CancellationToken
+            });
+        }
+
         /// <summary>Cancels by id; the exchange answers the ids cancelled ("successes") and the refused ones ("errors").</summary>
         protected TradingOperationResult CancelDerivativeOrder(CancelOrderRequestParameters parameters)
         {

@@ -152,6 +152,14 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) =>
             Owner(parameters.SymbolId)?.ModifyOrder(parameters) ?? TradingOperationResult.CreateError(0, loc._("Symbol not found"));
 
+        /// <summary>Goes to the connector of the position's symbol (a derivative position's id begins with its contract).</summary>
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
+        {
+            var id = parameters.PositionId ?? string.Empty;
+            var symbolId = parameters.Position?.Symbol?.Id ?? (id.EndsWith("LONG") ? id[..^4] : id.EndsWith("SHORT") ? id[..^5] : id);
+            return Owner(symbolId)?.ClosePosition(parameters) ?? TradingOperationResult.CreateError(parameters.RequestId, loc._("Position not found"));
+        }
+
         /// <summary>Goes to the connector of the order's symbol, or to the one that placed or listed the order.</summary>
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
         {

@@ -287,6 +287,7 @@ namespace HuobiGlobalFullVendor
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
     }
 
     internal class HuobiSwapTradingConnector : HuobiSwapConnector
@@ -299,6 +300,7 @@ namespace HuobiGlobalFullVendor
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
     }
 
     internal class HuobiSwapReverseTradingConnector : HuobiSwapReverseConnector
@@ -311,5 +313,6 @@ namespace HuobiGlobalFullVendor
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
     }
 }

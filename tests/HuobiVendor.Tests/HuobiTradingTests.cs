@@ -52,6 +52,12 @@ public sealed partial class HuobiVendorTests
             Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Market, 5)).Status);
             var position = vendor.GetPositions(CancellationToken.None).Single();
             Assert.Equal(("BTC-USDT", "LinearSwap:BTC-USDT", Side.Buy, 5d, 99.5), (position.SymbolId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
+
+            // Closed at 100.5: the profit (1 USDT on 5 contracts of 0.001 BTC) is booked into the margin account.
+            fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 100.5, 1);
+            Assert.Equal(TradingOperationResultStatus.Success, vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None }).Status);
+            Assert.Empty(vendor.GetPositions(CancellationToken.None));
+            Assert.Equal(1000.005, fixture.Server.Margin("linear", "BTC-USDT"), 9);
         }
         finally
         {
