@@ -186,7 +186,10 @@ namespace HuobiGlobalFullVendor
             try
             {
                 var orderId = (string)trading.SendSigned(HttpMethod.Post, "v1/order/orders/place", null, body, parameters.CancellationToken)["data"];
-                PushMessage(new MessageOpenOrder(parameters.SymbolId)
+                // A market order fills at once: its fill on the private stream (which may come before this answer)
+                // is its only news, so it is not pushed as opened to stay open.
+                if (parameters.OrderTypeId == OrderType.Limit)
+                    PushMessage(new MessageOpenOrder(parameters.SymbolId)
                 {
                     OrderId = orderId,
                     AccountId = AccountId,

@@ -94,12 +94,13 @@ public sealed partial class HuobiVendorTests
     [Fact]
     public void SpotMarketOrder_IsClosedByItsFill_NotLeftOpen()
     {
-        // The place pushes the order as opened; its fill on the private stream closes it in the core.
+        // Its fill on the private stream can come before the place's answer: an "opened" pushed after it stayed open.
         var (vendor, messages) = Connected(HuobiFixture.BuildAdvanced());
         try
         {
             var placed = vendor.PlaceOrder(Order("btcusdt", Side.Buy, OrderType.Market, 0.1));
             Assert.True(WaitFor(() => messages.OfType<MessageCloseOrder>().Any(c => c.OrderId == placed.OrderId)));
+            Assert.DoesNotContain(messages.OfType<MessageOpenOrder>(), o => o.OrderId == placed.OrderId);
         }
         finally
         {
