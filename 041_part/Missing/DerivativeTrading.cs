@@ -1,6 +1,7 @@
 // The derivative markets' trading in advanced mode, absent from the part (its derivative trading vendor and API
 // clients stand on absent obfuscated types; their REST members are empty defaults), written from the callers: the
-// composite HuobiTradingConnectors asks each connector for accounts, positions, open orders, place and cancel. The
+// composite HuobiTradingConnectors asks each connector for balances, positions, open orders, place, cancel and close;
+// all of them belong to the one derivatives account the composite lists (as the part's AggregateVendor does). The
 // routes are the market's signed private REST API (the connection's PrivatePathPrefix: "account_info",
 // "position_info", "openorders", "order", "cancel", all POST with a JSON body). The part's DerivativePosition,
 // OrderIdResponse (the place answer) and PlaceOrderResponse (the cancel answer: "errors" and "successes") read them.
@@ -23,10 +24,8 @@ namespace HuobiGlobalFullVendor
         private JToken PrivatePost(string route, Dictionary<string, object> body, CancellationToken token) =>
             Connection.SendSigned(HttpMethod.Post, Connection.PrivatePathPrefix + route, null, body ?? new Dictionary<string, object>(), token)["data"];
 
-        /// <summary>The margin account an answer's item belongs to: swaps keep one per contract, futures one per coin.</summary>
-        private string AccountKey(JToken item) => Connection.OrderKeyParameter == "symbol" ? (string)item["symbol"] : (string)item["contract_code"] ?? (string)item["symbol"];
-
-        private string AccountIdOf(JToken item) => Connection.Market + ":" + AccountKey(item);
+        /// <summary>The one derivatives account (the part's AggregateVendor's) that positions, orders and margins belong to.</summary>
+        internal static string DerivativeAccountId => global::a.az.냉();
 
         /// <summary>The value of the connection's OrderKeyParameter for a contract: its code, or its coin for futures.</summary>
         private string OrderKey(string symbolId) => Connection.OrderKeyParameter == "symbol" && instruments.TryGetValue(symbolId, out var instrument)
@@ -39,26 +38,32 @@ namespace HuobiGlobalFullVendor
             new MarketOrderType(TimeInForce.IOC)
         };
 
-        protected IList<MessageAccount> LoadDerivativeAccounts(CancellationToken token) =>
-            (PrivatePost("account_info", null, token) ?? new JArray()).Select(item => new MessageAccount
+        /// <summary>
+        /// The market's margin accounts (one per coin for futures, per contract for swaps) as balances of their margin
+        /// asset in the derivatives account: "margin_available" is free, the rest holds positions and orders.
+        /// </summary>
+        protected IList<MessageCryptoAssetBalances> LoadDerivativeBalances(CancellationToken token) =>
+            (PrivatePost("account_info", null, token) ?? new JArray()).Select(item => new MessageCryptoAssetBalances
             {
-                AccountId = AccountIdOf(item),
-                AccountName = Connection.Market + " " + AccountKey(item),
+                AccountId = DerivativeAccountId,
                 AssetId = ((string)(item["margin_asset"] ?? item["symbol"])).ToUpperInvariant(),
-                Balance = (double)item["margin_balance"]
+                TotalBalance = (double)item["margin_balance"],
+                AvailableBalance = (double)item["margin_available"],
+                ReservedBalance = (double)item["margin_balance"] - (double)item["margin_available"],
+                Equity = (double)item["margin_balance"]
             }).ToList();
 
         protected IList<MessageOpenPosition> LoadDerivativePositions(CancellationToken token) =>
             (PrivatePost("position_info", null, token) ?? new JArray())
-            .Select(item => (Item: item, Position: item.ToObject<DerivativePosition>()))
-            .Where(p => p.Position.IsActive)
-            .Select(p => new MessageOpenPosition(p.Position.ContractCode)
+            .Select(item => item.ToObject<DerivativePosition>())
+            .Where(p => p.IsActive)
+            .Select(p => new MessageOpenPosition(p.ContractCode)
             {
-                PositionId = p.Position.Id,
-                AccountId = AccountIdOf(p.Item),
-                Side = p.Position.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell,
-                Quantity = p.Position.Volume,
-                OpenPrice = p.Position.Price
+                PositionId = p.Id,
+                AccountId = DerivativeAccountId,
+                Side = p.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell,
+                Quantity = p.Volume,
+                OpenPrice = p.Price
             }).ToList();
 
         /// <summary>The open orders of every instrument key of the market (the route asks one at a time).</summary>
@@ -73,7 +78,7 @@ namespace HuobiGlobalFullVendor
                     var order = new MessageOpenOrder((string)item["contract_code"])
                     {
                         OrderId = (string)item["order_id_str"] ?? (string)item["order_id"],
-                        AccountId = AccountIdOf(item),
+                        AccountId = DerivativeAccountId,
                         OrderTypeId = (string)item["order_price_type"] == "limit" ? OrderType.Limit : OrderType.Market,
                         Side = (string)item["direction"] == "buy" ? Side.Buy : Side.Sell,
                         Price = (double)item["price"],
@@ -126,7 +131,7 @@ namespace HuobiGlobalFullVendor
                     PushMessage(new MessageOpenOrder(parameters.SymbolId)
                     {
                         OrderId = answer.OrderId,
-                        AccountId = Connection.Market + ":" + OrderKey(parameters.SymbolId),
+                        AccountId = DerivativeAccountId,
                         OrderTypeId = OrderType.Limit,
                         Side = parameters.Side,
                         Price = parameters.Price,

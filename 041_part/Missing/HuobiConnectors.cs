@@ -107,10 +107,35 @@ namespace HuobiGlobalFullVendor
 
         private readonly System.Collections.Concurrent.ConcurrentDictionary<string, AbstractConnector> orderOwners = new();
 
-        public override IList<MessageAccount> GetAccounts(CancellationToken token) => connected.SelectMany(c => c.GetAccounts(token) ?? new List<MessageAccount>()).ToList();
+        /// <summary>
+        /// The connectors' accounts, then the derivatives account (as the part's AggregateVendor lists it): named by
+        /// the "Derivatives accounts" setting, multi-position (a contract holds a long and a short).
+        /// </summary>
+        public override IList<MessageAccount> GetAccounts(CancellationToken token)
+        {
+            var accounts = connected.SelectMany(c => c.GetAccounts(token) ?? new List<MessageAccount>()).ToList();
+            accounts.Add(new MessageCryptoAccount
+            {
+                AccountId = HuobiDerivativeConnector.DerivativeAccountId,
+                AccountName = Options.DerivativeAccountName,
+                NettingType = NettingType.MultiPosition
+            });
+            return accounts;
+        }
 
+        /// <summary>The derivative markets' margins of one asset (futures and inverse swaps both hold BTC) add up.</summary>
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) =>
-            connected.SelectMany(c => c.GetCryptoAssetBalances(token) ?? new List<MessageCryptoAssetBalances>()).ToList();
+            connected.SelectMany(c => c.GetCryptoAssetBalances(token) ?? new List<MessageCryptoAssetBalances>())
+                .GroupBy(b => (b.AccountId, b.AssetId))
+                .Select(g => g.Count() == 1 ? g.First() : new MessageCryptoAssetBalances
+                {
+                    AccountId = g.Key.AccountId,
+                    AssetId = g.Key.AssetId,
+                    TotalBalance = g.Sum(b => b.TotalBalance),
+                    AvailableBalance = g.Sum(b => b.AvailableBalance),
+                    ReservedBalance = g.Sum(b => b.ReservedBalance),
+                    Equity = g.Sum(b => b.Equity)
+                }).ToList();
 
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) =>
             connected.SelectMany(c => c.GetAllowedOrderTypes(token) ?? new List<OrderType>()).GroupBy(t => t.Id).Select(g => g.First()).ToList();

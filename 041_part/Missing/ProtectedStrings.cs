@@ -14,3 +14,13 @@ namespace HuobiGlobalVendor
         internal static string SignatureSeparator() => "{SignatureSeparator}";
     }
 }
+
+// The part's hidden-string table a.az is absent too; the one accessor the joined composite uses (the derivatives
+// account's id, as the part's AggregateVendor names it) returns a marker made from its name.
+namespace a
+{
+    internal static class az
+    {
+        internal static string 냉() => "{냉}";
+    }
+}

@@ -284,7 +284,7 @@ namespace HuobiGlobalFullVendor
     {
         public HuobiFuturesTradingConnector(HuobiTradingApifConnection connection) : base(connection) { }
 
-        public override IList<MessageAccount> GetAccounts(CancellationToken token) => LoadDerivativeAccounts(token);
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => LoadDerivativeBalances(token);
         public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
@@ -297,7 +297,7 @@ namespace HuobiGlobalFullVendor
     {
         public HuobiSwapTradingConnector(HuobiTradingApisConnection connection) : base(connection) { }
 
-        public override IList<MessageAccount> GetAccounts(CancellationToken token) => LoadDerivativeAccounts(token);
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => LoadDerivativeBalances(token);
         public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
@@ -310,7 +310,7 @@ namespace HuobiGlobalFullVendor
     {
         public HuobiSwapReverseTradingConnector(HuobiTradingApiiConnection connection) : base(connection) { }
 
-        public override IList<MessageAccount> GetAccounts(CancellationToken token) => LoadDerivativeAccounts(token);
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => LoadDerivativeBalances(token);
         public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();

@@ -11,7 +11,7 @@ public sealed partial class HuobiVendorTests
     private static readonly string Separator = global::HuobiGlobalVendor.ProtectedStrings.SignatureSeparator();
 
     /// <summary>The composite advanced mode builds for the derivative markets, from the same builders.</summary>
-    private static HuobiTradingConnectors BuildDerivatives() => new(new ConnectionOptions(),
+    private static HuobiTradingConnectors BuildDerivatives() => new(new ConnectionOptions { DerivativeAccountName = "Derivatives" },
         new HuobiFuturesTradingConnector(new HuobiTradingApifConnection(Settings.FuturesURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))),
         new HuobiSwapTradingConnector(new HuobiTradingApisConnection(Settings.SwapLinearURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))));
 
@@ -36,8 +36,11 @@ public sealed partial class HuobiVendorTests
         var (vendor, messages) = Connected(BuildDerivatives());
         try
         {
-            var account = vendor.GetAccounts(CancellationToken.None).Single(a => a.AssetId == "USDT");
-            Assert.Equal(("LinearSwap:BTC-USDT", "USDT", 1000d), (account.AccountId, account.AssetId, account.Balance));
+            // One derivatives account, named by the setting (its id is a hidden string: a marker), holds the margins.
+            var account = Assert.IsType<MessageCryptoAccount>(vendor.GetAccounts(CancellationToken.None).Single());
+            Assert.Equal(("{냉}", "Derivatives", NettingType.MultiPosition), (account.AccountId, account.AccountName, account.NettingType));
+            var usdt = vendor.GetCryptoAssetBalances(CancellationToken.None).Single(b => b.AssetId == "USDT");
+            Assert.Equal(("{냉}", 1000d, 1000d), (usdt.AccountId, usdt.TotalBalance, usdt.AvailableBalance));
 
             var placed = vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Limit, 10, 95));
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
@@ -51,7 +54,7 @@ public sealed partial class HuobiVendorTests
             fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 99.5, 1);
             Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Market, 5)).Status);
             var position = vendor.GetPositions(CancellationToken.None).Single();
-            Assert.Equal(("BTC-USDT", "LinearSwap:BTC-USDT", Side.Buy, 5d, 99.5), (position.SymbolId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
+            Assert.Equal(("BTC-USDT", "{냉}", Side.Buy, 5d, 99.5), (position.SymbolId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
 
             // Closed at 100.5: the profit (1 USDT on 5 contracts of 0.001 BTC) is booked into the margin account.
             fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 100.5, 1);

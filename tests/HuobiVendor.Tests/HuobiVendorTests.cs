@@ -117,7 +117,7 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
         Assert.True(HuobiFixture.Connect(vendor).Success);
         try
         {
-            Assert.Equal(fixture.Server.AccountId.ToString(), vendor.GetAccounts(CancellationToken.None).Single().AccountId);
+            Assert.Equal(fixture.Server.AccountId.ToString(), vendor.GetAccounts(CancellationToken.None).First().AccountId);
             var before = fixture.Server.Balance("usdt", "trade");
             var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters
             {
