@@ -49,11 +49,21 @@ namespace HuobiGlobalFullVendor
         /// <summary>The query name of the instrument in the candle request.</summary>
         public virtual string KlineSymbolParameter => "contract_code";
 
-        /// <summary>The derivative markets' private routes begin with this ("account_info", "order", "cancel"...).</summary>
+        /// <summary>
+        /// The derivative markets' private routes. A market whose routes the part's derivative REST clients name (through
+        /// their hidden accessors) takes those; the futures market, whose routes no part client names, and the
+        /// coin-margined swaps' accounts and positions (which their client doesn't name) keep the market's route
+        /// prefix and the route's name.
+        /// </summary>
         public virtual string PrivatePathPrefix => null;
+        public virtual string AccountInfoPath => PrivatePathPrefix + "account_info";
+        public virtual string PositionInfoPath => PrivatePathPrefix + "position_info";
+        public virtual string OpenOrdersPath => PrivatePathPrefix + "openorders";
+        public virtual string PlaceOrderPath => PrivatePathPrefix + "order";
+        public virtual string CancelOrderPath => PrivatePathPrefix + "cancel";
 
-        /// <summary>The body name of the instrument in a derivative cancel or open-orders request.</summary>
-        public virtual string OrderKeyParameter => "contract_code";
+        /// <summary>The body name of the instrument in a derivative cancel or open-orders request (the part's contract code field).</summary>
+        public virtual string OrderKeyParameter => global::a.az.낭냴();
 
         public HuobiMarketStream Stream { get; private set; }
 
@@ -154,7 +164,12 @@ namespace HuobiGlobalFullVendor
         public override HuobiMarket Market => HuobiMarket.LinearSwap;
         public override string SymbolsPath => "linear-swap-api/v1/swap_contract_info";
         public override string KlinePath => "linear-swap-ex/market/history/kline";
-        public override string PrivatePathPrefix => "linear-swap-api/v1/swap_";
+        /// <summary>The part's margin-mode derivative client's routes (its isolated ones).</summary>
+        public override string AccountInfoPath => global::a.az.낭낟();
+        public override string PositionInfoPath => global::a.az.낭냘();
+        public override string OpenOrdersPath => global::a.az.낭낚();
+        public override string PlaceOrderPath => global::a.az.낭낲();
+        public override string CancelOrderPath => global::a.az.낭낢();
     }
 
     internal class HuobiApiiConnection : HuobiConnectionBase
@@ -164,6 +179,10 @@ namespace HuobiGlobalFullVendor
         public override string SymbolsPath => "swap-api/v1/swap_contract_info";
         public override string KlinePath => "swap-ex/market/history/kline";
         public override string PrivatePathPrefix => "swap-api/v1/swap_";
+        /// <summary>The part's single-margin derivative client's routes (it names no account or position route).</summary>
+        public override string OpenOrdersPath => global::a.az.낭넉();
+        public override string PlaceOrderPath => global::a.az.낭낝();
+        public override string CancelOrderPath => global::a.az.낭낹();
     }
 
     /// <summary>The spot connection with the keys: signed private REST requests (the base's SendSigned).</summary>

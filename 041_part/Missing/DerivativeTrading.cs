@@ -2,9 +2,10 @@
 // clients stand on absent obfuscated types; their REST members are empty defaults), written from the callers: the
 // composite HuobiTradingConnectors asks each connector for balances, positions, open orders, place, cancel and close;
 // all of them belong to the one derivatives account the composite lists (as the part's AggregateVendor does). The
-// routes are the market's signed private REST API (the connection's PrivatePathPrefix: "account_info",
-// "position_info", "openorders", "order", "cancel", all POST with a JSON body). The part's DerivativePosition,
-// OrderIdResponse (the place answer) and PlaceOrderResponse (the cancel answer: "errors" and "successes") read them.
+// routes are the market's signed private REST API (all POST with a JSON body), named by the connection: where the
+// part's derivative REST clients name a route or the contract code and order id fields through their hidden accessors
+// (a.az), these call the same accessors. The part's DerivativePosition, OrderIdResponse (the place answer) and
+// PlaceOrderResponse (the cancel answer: "errors" and "successes") read them.
 using System.Collections.Concurrent;
 using System.Net.Http;
 using HuobiGlobalFullVendor.API;
@@ -22,13 +23,13 @@ namespace HuobiGlobalFullVendor
         private long tradingRequestId;
 
         private JToken PrivatePost(string route, Dictionary<string, object> body, CancellationToken token) =>
-            Connection.SendSigned(HttpMethod.Post, Connection.PrivatePathPrefix + route, null, body ?? new Dictionary<string, object>(), token)["data"];
+            Connection.SendSigned(HttpMethod.Post, route, null, body ?? new Dictionary<string, object>(), token)["data"];
 
         /// <summary>The one derivatives account (the part's AggregateVendor's) that positions, orders and margins belong to.</summary>
         internal static string DerivativeAccountId => global::a.az.냉();
 
         /// <summary>The value of the connection's OrderKeyParameter for a contract: its code, or its coin for futures.</summary>
-        private string OrderKey(string symbolId) => Connection.OrderKeyParameter == "symbol" && instruments.TryGetValue(symbolId, out var instrument)
+        private string OrderKey(string symbolId) => Connection.OrderKeyParameter != global::a.az.낭냴() && instruments.TryGetValue(symbolId, out var instrument)
             ? instrument.BaseAsset
             : symbolId;
 
@@ -43,7 +44,7 @@ namespace HuobiGlobalFullVendor
         /// asset in the derivatives account: "margin_available" is free, the rest holds positions and orders.
         /// </summary>
         protected IList<MessageCryptoAssetBalances> LoadDerivativeBalances(CancellationToken token) =>
-            (PrivatePost("account_info", null, token) ?? new JArray()).Select(item => new MessageCryptoAssetBalances
+            (PrivatePost(Connection.AccountInfoPath, null, token) ?? new JArray()).Select(item => new MessageCryptoAssetBalances
             {
                 AccountId = DerivativeAccountId,
                 AssetId = ((string)(item["margin_asset"] ?? item["symbol"])).ToUpperInvariant(),
@@ -54,7 +55,7 @@ namespace HuobiGlobalFullVendor
             }).ToList();
 
         protected IList<MessageOpenPosition> LoadDerivativePositions(CancellationToken token) =>
-            (PrivatePost("position_info", null, token) ?? new JArray())
+            (PrivatePost(Connection.PositionInfoPath, null, token) ?? new JArray())
             .Select(item => item.ToObject<DerivativePosition>())
             .Where(p => p.IsActive)
             .Select(p => new MessageOpenPosition(p.ContractCode)
@@ -72,7 +73,7 @@ namespace HuobiGlobalFullVendor
             var result = new List<MessageOpenOrder>();
             foreach (var key in instruments.Keys.Select(OrderKey).Distinct())
             {
-                var data = PrivatePost("openorders", new Dictionary<string, object> { [Connection.OrderKeyParameter] = key }, token);
+                var data = PrivatePost(Connection.OpenOrdersPath, new Dictionary<string, object> { [Connection.OrderKeyParameter] = key }, token);
                 foreach (var item in data?["orders"] ?? new JArray())
                 {
                     var order = new MessageOpenOrder((string)item["contract_code"])
@@ -110,20 +111,20 @@ namespace HuobiGlobalFullVendor
                 return TradingOperationResult.CreateError(id, loc._("Order type is not supported"));
             try
             {
-                var held = (PrivatePost("position_info", new Dictionary<string, object> { ["contract_code"] = parameters.SymbolId }, parameters.CancellationToken) ?? new JArray())
+                var held = (PrivatePost(Connection.PositionInfoPath, new Dictionary<string, object> { [global::a.az.낭냴()] = parameters.SymbolId }, parameters.CancellationToken) ?? new JArray())
                     .Select(p => p.ToObject<DerivativePosition>()).FirstOrDefault(p => p.ContractCode == parameters.SymbolId && p.IsActive);
                 var body = new Dictionary<string, object>
                 {
-                    ["contract_code"] = parameters.SymbolId,
+                    [global::a.az.낭냴()] = parameters.SymbolId,
                     ["volume"] = (long)parameters.Quantity,
                     ["direction"] = parameters.Side == Side.Buy ? "buy" : "sell",
                     ["offset"] = string.IsNullOrEmpty(parameters.PositionId) ? "open" : "close",
-                    ["lever_rate"] = held?.LeverRate ?? 1,
+                    [global::a.az.낭냖()] = held?.LeverRate ?? 1,
                     ["order_price_type"] = isLimit ? "limit" : "opponent"
                 };
                 if (isLimit)
                     body["price"] = parameters.Price;
-                var answer = PrivatePost("order", body, parameters.CancellationToken)?.ToObject<OrderIdResponse>();
+                var answer = PrivatePost(Connection.PlaceOrderPath, body, parameters.CancellationToken)?.ToObject<OrderIdResponse>();
                 if (answer?.IsSuccess != true)
                     return TradingOperationResult.CreateError(id, loc._("The exchange returned no order id"));
                 orderSymbols[answer.OrderId] = parameters.SymbolId;
@@ -177,9 +178,9 @@ namespace HuobiGlobalFullVendor
                 return TradingOperationResult.CreateError(id, loc._("Order not found"));
             try
             {
-                var answer = PrivatePost("cancel", new Dictionary<string, object>
+                var answer = PrivatePost(Connection.CancelOrderPath, new Dictionary<string, object>
                 {
-                    ["order_id"] = parameters.OrderId,
+                    [global::a.az.낭낕()] = parameters.OrderId,
                     [Connection.OrderKeyParameter] = OrderKey(symbolId)
                 }, parameters.CancellationToken)?.ToObject<PlaceOrderResponse>();
                 if (answer?.IsSuccess != true)

@@ -1,6 +1,8 @@
 // The spot private stream the part's trading client (HuobiTradingClient, left out on absent bases) subscribes to:
 // absent here, written from its callers. The account WebSocket (HuobiGlobalConsts.SpotWebsocketUrl) takes a signed
-// "auth" request (the part's signer over GET, host, path and the sorted parameters), then subscriptions to the part's
+// "auth" request (the part's signer over the sign-in method, host, path and the sorted parameters; the names and values
+// the part's client takes from its hidden Literals table come from the same accessors here, the request's JSON fields
+// are the part's HuobiAuthRequest's), then subscriptions to the part's
 // topics (낰냈: "orders#*" for the order events, fills and cancellations); {"action":"ping"} is answered "pong";
 // pushes carry the topic in "ch" and the event in "data".
 using System.Collections.Concurrent;
@@ -9,6 +11,7 @@ using System.Net.WebSockets;
 using System.Text;
 using HuobiGlobalVendor;
 using HuobiGlobalVendor.SignGeneration;
+using HuobiGlobalVendor.Trading;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
@@ -43,20 +46,23 @@ namespace HuobiGlobalFullVendor
             socket.ConnectAsync(uri, token).GetAwaiter().GetResult();
             _ = Task.Run(ReceiveLoop);
 
-            var timestamp = Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss");
+            // One time for the signed parameters and the request, as the part's client does.
+            var signatureVersion = Literals.SignatureVersionValue();
+            var signatureMethod = Literals.SignatureMethodValue();
+            var timestamp = Core.Instance.TimeUtils.DateTimeUtcNow.ToString(Literals.TimestampFormat());
             var parameters = new HuobiGlobalParametersCollection()
-                .AddParam("accessKey", accessKey)
-                .AddParam("signatureMethod", "HmacSHA256")
-                .AddParam("signatureVersion", "2.1")
-                .AddParam("timestamp", timestamp);
+                .AddParam(Literals.AccessKeyIdParam(), accessKey)
+                .AddParam(Literals.SignatureMethodParam(), signatureMethod)
+                .AddParam(Literals.SignatureVersionParam(), signatureVersion)
+                .AddParam(Literals.TimestampParam(), timestamp);
             Request("req", "auth", new JObject
             {
-                ["authType"] = "api",
+                ["authType"] = Literals.AuthTypeValue(),
                 ["accessKey"] = accessKey,
-                ["signatureMethod"] = "HmacSHA256",
-                ["signatureVersion"] = "2.1",
+                ["signatureMethod"] = signatureMethod,
+                ["signatureVersion"] = signatureVersion,
                 ["timestamp"] = timestamp,
-                ["signature"] = HuobiGlobalSigner.CreateSignature(secretKey, "GET", uri.Authority, uri.AbsolutePath, parameters.BuildParams())
+                ["signature"] = HuobiGlobalSigner.CreateSignature(secretKey, Literals.SignHttpMethod(), uri.Authority, uri.AbsolutePath, parameters.BuildParams())
             }, token);
             foreach (var topic in topics)
                 Request("sub", topic, null, token);

@@ -15,12 +15,49 @@ namespace HuobiGlobalVendor
     }
 }
 
-// The part's hidden-string table a.az is absent too; the one accessor the joined composite uses (the derivatives
-// account's id, as the part's AggregateVendor names it) returns a marker made from its name.
+// The part's hidden-string table a.az is absent too. The accessors the written code uses return markers made from
+// their names: the derivatives account's id (as the part's AggregateVendor names it), and the derivative private
+// routes and body fields as the part's derivative REST clients name them (the margin-mode client, which the linear
+// swaps take, and the single-margin one, which the coin-margined swaps take).
 namespace a
 {
     internal static class az
     {
         internal static string 냉() => "{냉}";
+
+        // the margin-mode client's (isolated) routes: accounts, positions, open orders, place, cancel
+        internal static string 낭낟() => "{낭낟}";
+        internal static string 낭냘() => "{낭냘}";
+        internal static string 낭낚() => "{낭낚}";
+        internal static string 낭낲() => "{낭낲}";
+        internal static string 낭낢() => "{낭낢}";
+
+        // the single-margin client's routes: open orders, place, cancel
+        internal static string 낭넉() => "{낭넉}";
+        internal static string 낭낝() => "{낭낝}";
+        internal static string 낭낹() => "{낭낹}";
+
+        // the body fields both clients send: the contract code, the order id and the lever rate
+        internal static string 낭냴() => "{낭냴}";
+        internal static string 낭낕() => "{낭낕}";
+        internal static string 낭냖() => "{낭냖}";
+    }
+}
+
+// The part's hidden-string table Literals (its spot trading client's sign-in names and values) is absent; the
+// accessors the private stream's sign-in uses return markers made from their names.
+namespace HuobiGlobalVendor.Trading
+{
+    internal static class Literals
+    {
+        internal static string SignatureVersionValue() => "{SignatureVersionValue}";
+        internal static string SignatureMethodValue() => "{SignatureMethodValue}";
+        internal static string TimestampFormat() => "{TimestampFormat}";
+        internal static string AccessKeyIdParam() => "{AccessKeyIdParam}";
+        internal static string SignatureMethodParam() => "{SignatureMethodParam}";
+        internal static string SignatureVersionParam() => "{SignatureVersionParam}";
+        internal static string TimestampParam() => "{TimestampParam}";
+        internal static string AuthTypeValue() => "{AuthTypeValue}";
+        internal static string SignHttpMethod() => "{SignHttpMethod}";
     }
 }

@@ -9,6 +9,11 @@
 // hold a balance; a limit order freezes its margin and rests; an "opponent" (market) order fills at the contract's
 // last trade price into a long or short position; a close order reduces the position and books its profit; the
 // leverage must be the held position's.
+// The vendor's code names some of these through the part's hidden-string accessors, which return markers made from
+// their names ("{낭낟}", "{SignatureMethodValue}"...). As with SignatureSeparator, the server answers them too: the
+// marker routes of the linear swaps (all five) and the coin-margined swaps (open orders, place, cancel), the marker
+// body fields (contract code, order id, lever rate), and a sign-in whose parameter names, method and values are
+// markers.
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
@@ -26,6 +31,34 @@ public sealed partial class HuobiTestServer
         ["/api/v1/contract_"] = "futures",
         ["/linear-swap-api/v1/swap_"] = "linear",
         ["/swap-api/v1/swap_"] = "inverse"
+    };
+
+    /// <summary>The derivative routes as the vendor names them through the part's hidden accessors (markers).</summary>
+    private static readonly Dictionary<string, (string Market, string Route)> DerivativeMarkerRoutes = new()
+    {
+        ["/{낭낟}"] = ("linear", "account_info"),
+        ["/{낭냘}"] = ("linear", "position_info"),
+        ["/{낭낚}"] = ("linear", "openorders"),
+        ["/{낭낲}"] = ("linear", "order"),
+        ["/{낭낢}"] = ("linear", "cancel"),
+        ["/{낭넉}"] = ("inverse", "openorders"),
+        ["/{낭낝}"] = ("inverse", "order"),
+        ["/{낭낹}"] = ("inverse", "cancel")
+    };
+
+    /// <summary>The derivative body fields as the vendor names them through the part's hidden accessors (markers).</summary>
+    private static readonly Dictionary<string, string> DerivativeMarkerFields = new()
+    {
+        ["{낭냴}"] = "contract_code",
+        ["{낭낕}"] = "order_id",
+        ["{낭냖}"] = "lever_rate"
+    };
+
+    /// <summary>The spot sign-in's names and values: plain, or the markers of the part's Literals accessors.</summary>
+    private static readonly (string AccessKey, string Method, string Version, string Timestamp, string MethodValue, string VersionValue, string AuthType, string Verb)[] SignInForms =
+    {
+        ("accessKey", "signatureMethod", "signatureVersion", "timestamp", "HmacSHA256", "2.1", "api", "GET"),
+        ("{AccessKeyIdParam}", "{SignatureMethodParam}", "{SignatureVersionParam}", "{TimestampParam}", "{SignatureMethodValue}", "{SignatureVersionValue}", "{AuthTypeValue}", "{SignHttpMethod}")
     };
 
     private readonly Dictionary<(string Market, string Key), double> margins = new();
@@ -159,12 +192,18 @@ public sealed partial class HuobiTestServer
 
     private string PrivateAuthError(JsonObject parameters)
     {
-        var names = new[] { "accessKey", "signatureMethod", "signatureVersion", "timestamp" };
-        if (parameters == null || (string)parameters["accessKey"] != apiKey || (string)parameters["signatureMethod"] != "HmacSHA256"
-            || (string)parameters["signatureVersion"] != "2.1" || parameters["timestamp"] == null || parameters["signature"] == null)
+        var form = SignInForms.FirstOrDefault(f => parameters != null && (string)parameters["signatureMethod"] == f.MethodValue);
+        if (parameters == null || form.AccessKey == null || (string)parameters["accessKey"] != apiKey || (string)parameters["authType"] != form.AuthType
+            || (string)parameters["signatureVersion"] != form.VersionValue || parameters["timestamp"] == null || parameters["signature"] == null)
             return "missing or wrong accessKey, signatureMethod, signatureVersion, timestamp or signature";
-        var query = string.Join("&", names.OrderBy(n => n, StringComparer.Ordinal).Select(n => n + "=" + Uri.EscapeDataString((string)parameters[n])));
-        var text = string.Join(SignatureSeparator, "GET", $"127.0.0.1:{Port}", PRIVATE_PATH, query);
+        // The signed names (plain or markers) with the request's values, both escaped, in the escaped names' order.
+        var signed = new[]
+        {
+            (form.AccessKey, (string)parameters["accessKey"]), (form.Method, (string)parameters["signatureMethod"]),
+            (form.Version, (string)parameters["signatureVersion"]), (form.Timestamp, (string)parameters["timestamp"])
+        }.Select(n => (Name: Uri.EscapeDataString(n.Item1), Value: Uri.EscapeDataString(n.Item2)));
+        var query = string.Join("&", signed.OrderBy(n => n.Name, StringComparer.Ordinal).Select(n => n.Name + "=" + n.Value));
+        var text = string.Join(SignatureSeparator, form.Verb, $"127.0.0.1:{Port}", PRIVATE_PATH, query);
         var expected = Convert.ToBase64String(HMACSHA256.HashData(Encoding.UTF8.GetBytes(secretKey), Encoding.UTF8.GetBytes(text)));
         return (string)parameters["signature"] == expected ? null : "Signature not valid";
     }
@@ -214,6 +253,12 @@ public sealed partial class HuobiTestServer
         if (!IsSigned(request, out var error))
             return DerivativeError(1004, error);
         var body = JsonNode.Parse(string.IsNullOrEmpty(request.Body) ? "{}" : request.Body) as JsonObject ?? new JsonObject();
+        foreach (var (marker, field) in DerivativeMarkerFields)
+            if (body[marker] is { } value)
+            {
+                body.Remove(marker);
+                body[field] = value;
+            }
         switch (route)
         {
             case "account_info":

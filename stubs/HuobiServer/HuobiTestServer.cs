@@ -244,6 +244,8 @@ public sealed partial class HuobiTestServer : LocalServer
                 return Private(request);
             if (DerivativeRoutes.FirstOrDefault(r => path.StartsWith(r.Key)) is { Key: not null } route && request.Method == "POST")
                 return DerivativePrivate(request, route.Value, path[route.Key.Length..]);
+            if (DerivativeMarkerRoutes.TryGetValue(Uri.UnescapeDataString(path), out var marked) && request.Method == "POST")
+                return DerivativePrivate(request, marked.Market, marked.Route);
             return new HttpResponseData(404, "{\"status\":\"error\",\"err-code\":\"not-found\",\"err-msg\":\"not found\"}");
         }
     }
