@@ -49,6 +49,22 @@ namespace HuobiGlobalFullVendor
         /// <summary>The query name of the instrument in the candle request.</summary>
         public virtual string KlineSymbolParameter => "contract_code";
 
+        /// <summary>
+        /// The derivative markets' private routes. A market whose routes the part's derivative REST clients name (through
+        /// their hidden accessors) takes those; the futures market, whose routes no part client names, and the
+        /// coin-margined swaps' accounts and positions (which their client doesn't name) keep the market's route
+        /// prefix and the route's name.
+        /// </summary>
+        public virtual string PrivatePathPrefix => null;
+        public virtual string AccountInfoPath => PrivatePathPrefix + "account_info";
+        public virtual string PositionInfoPath => PrivatePathPrefix + "position_info";
+        public virtual string OpenOrdersPath => PrivatePathPrefix + "openorders";
+        public virtual string PlaceOrderPath => PrivatePathPrefix + "order";
+        public virtual string CancelOrderPath => PrivatePathPrefix + "cancel";
+
+        /// <summary>The body name of the instrument in a derivative cancel or open-orders request (the part's contract code field).</summary>
+        public virtual string OrderKeyParameter => global::a.az.낭냴();
+
         public HuobiMarketStream Stream { get; private set; }
 
         public JToken Get(string path, IEnumerable<KeyValuePair<string, string>> query, CancellationToken token)
@@ -77,6 +93,28 @@ namespace HuobiGlobalFullVendor
                 throw new HuobiApiException(envelope?.ErrorMessage ?? (string)json["err_msg"] ?? $"{(int)response.StatusCode} {response.ReasonPhrase}");
 
             return json;
+        }
+
+        /// <summary>
+        /// A signed request: the key, method, version and time join the query, the part's signer signs method, host,
+        /// path and the sorted query with the secret, and the signature is added last.
+        /// </summary>
+        public JToken SendSigned(HttpMethod method, string path, HuobiGlobalParametersCollection query, object body, CancellationToken token)
+        {
+            var parameters = new HuobiGlobalParametersCollection(query)
+                .AddParam("AccessKeyId", Endpoint.ApplicationId)
+                .AddParam("SignatureMethod", "HmacSHA256")
+                .AddParam("SignatureVersion", "2")
+                .AddParam("Timestamp", Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss"));
+            var url = new Uri(Endpoint.RestUri, path);
+            var signed = parameters.BuildParams();
+            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.AccessToken, method.Method, url.Authority, url.AbsolutePath, signed);
+
+            using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
+            if (method == HttpMethod.Post)
+                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
+            using var response = http.SendAsync(request, token).GetAwaiter().GetResult();
+            return Read(response, token);
         }
 
         public void OpenStream(CancellationToken token)
@@ -115,6 +153,9 @@ namespace HuobiGlobalFullVendor
         public override string SymbolsPath => "api/v1/contract_contract_info";
         public override string KlinePath => "market/history/kline";
         public override string KlineSymbolParameter => "symbol";
+        public override string PrivatePathPrefix => "api/v1/contract_";
+        /// <summary>Futures orders are cancelled and listed by the coin ("BTC").</summary>
+        public override string OrderKeyParameter => "symbol";
     }
 
     internal class HuobiApisConnection : HuobiConnectionBase
@@ -123,6 +164,12 @@ namespace HuobiGlobalFullVendor
         public override HuobiMarket Market => HuobiMarket.LinearSwap;
         public override string SymbolsPath => "linear-swap-api/v1/swap_contract_info";
         public override string KlinePath => "linear-swap-ex/market/history/kline";
+        /// <summary>The part's margin-mode derivative client's routes (its isolated ones).</summary>
+        public override string AccountInfoPath => global::a.az.낭낟();
+        public override string PositionInfoPath => global::a.az.낭냘();
+        public override string OpenOrdersPath => global::a.az.낭낚();
+        public override string PlaceOrderPath => global::a.az.낭낲();
+        public override string CancelOrderPath => global::a.az.낭낢();
     }
 
     internal class HuobiApiiConnection : HuobiConnectionBase
@@ -131,37 +178,20 @@ namespace HuobiGlobalFullVendor
         public override HuobiMarket Market => HuobiMarket.InverseSwap;
         public override string SymbolsPath => "swap-api/v1/swap_contract_info";
         public override string KlinePath => "swap-ex/market/history/kline";
+        public override string PrivatePathPrefix => "swap-api/v1/swap_";
+        /// <summary>The part's single-margin derivative client's routes (it names no account or position route).</summary>
+        public override string OpenOrdersPath => global::a.az.낭넉();
+        public override string PlaceOrderPath => global::a.az.낭낝();
+        public override string CancelOrderPath => global::a.az.낭낹();
     }
 
-    /// <summary>The spot connection with the keys: signed private REST requests.</summary>
+    /// <summary>The spot connection with the keys: signed private REST requests (the base's SendSigned).</summary>
     internal class HuobiTradingApiConnection : HuobiApiConnection
     {
         public HuobiTradingApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
-
-        /// <summary>
-        /// A signed request: the key, method, version and time join the query, the part's signer signs method, host,
-        /// path and the sorted query with the secret, and the signature is added last.
-        /// </summary>
-        public JToken SendSigned(HttpMethod method, string path, HuobiGlobalParametersCollection query, object body, CancellationToken token)
-        {
-            var parameters = new HuobiGlobalParametersCollection(query)
-                .AddParam("AccessKeyId", Endpoint.ApplicationId)
-                .AddParam("SignatureMethod", "HmacSHA256")
-                .AddParam("SignatureVersion", "2")
-                .AddParam("Timestamp", Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss"));
-            var url = new Uri(Endpoint.RestUri, path);
-            var signed = parameters.BuildParams();
-            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.AccessToken, method.Method, url.Authority, url.AbsolutePath, signed);
-
-            using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
-            if (method == HttpMethod.Post)
-                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
-            using var response = http.SendAsync(request, token).GetAwaiter().GetResult();
-            return Read(response, token);
-        }
     }
 
-    /// <summary>The derivative connections with the keys (the keys are kept; these markets run market data here).</summary>
+    /// <summary>The derivative connections with the keys: signed private routes of the market (the base's SendSigned).</summary>
     internal class HuobiTradingApifConnection : HuobiApifConnection
     {
         public HuobiTradingApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }

@@ -1,8 +1,10 @@
 // The trading connectors the entry vendor's advanced mode creates (HuobiSpotTradingConnector and the three
 // derivative forms) were absent; written from their callers. The spot one adds the signed private REST API of the
 // exchange's spot account: accounts, balances, open orders, limit/market place and cancel (the part's
-// HuobiSpotOrderType/HuobiSpotOrderState name the wire values). The derivative forms keep their keys and serve
-// market data: the part's derivative trading (HuobiGlobalFullVendorBase and its clients) stands on absent types.
+// HuobiSpotOrderType/HuobiSpotOrderState name the wire values) and its private order stream (fills and the
+// exchange's cancels reach the core). The derivative forms trade their market through the signed derivative routes
+// (DerivativeTrading.cs): the part's own derivative trading (HuobiGlobalFullVendorBase and its clients) stands on
+// absent types.
 using System.Globalization;
 using System.Net.Http;
 using HuobiGlobalFullVendor.API;
@@ -21,6 +23,7 @@ namespace HuobiGlobalFullVendor
         private readonly string accountSetting;
         private readonly HuobiTradingApiConnection trading;
         private long requestId;
+        private HuobiPrivateStream privateStream;
 
         public HuobiSpotTradingConnector(HuobiTradingApiConnection connection, string account) : base(connection)
         {
@@ -46,12 +49,75 @@ namespace HuobiGlobalFullVendor
                 if (chosen == null)
                     return ConnectionResult.CreateFail(loc._("Spot account not found"), null);
                 AccountId = (string)chosen["id"];
+
+                // The account's order events: fills and the exchange's cancels reach the core.
+                privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWebSocketUri, Connection.Endpoint.ApplicationId, Connection.Endpoint.AccessToken);
+                privateStream.Data += OnPrivateData;
+                privateStream.Connect(parameters.CancellationToken, 낰.낰냈.낻넁);
                 return result;
             }
             catch (Exception ex)
             {
-                Connection.CloseStream();
+                Disconnect();
                 return ConnectionResult.CreateFail(ex.Message, null);
+            }
+        }
+
+        public override void Disconnect()
+        {
+            privateStream?.Dispose();
+            privateStream = null;
+            base.Disconnect();
+        }
+
+        /// <summary>
+        /// An order event of the private stream: a fill ("trade") is the account's trade and leaves the order partly
+        /// filled or closes it when filled; a cancellation closes the order.
+        /// </summary>
+        private void OnPrivateData(string channel, JToken data)
+        {
+            if (!channel.StartsWith("orders#") || data == null)
+                return;
+            var orderId = (string)data["orderId"];
+            switch ((string)data["eventType"])
+            {
+                case "trade":
+                    var type = data["orderType"].ToObject<HuobiSpotOrderType>();
+                    var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
+                    var side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell;
+                    PushMessage(new MessageTrade
+                    {
+                        TradeId = (string)data["tradeId"],
+                        SymbolId = (string)data["symbol"],
+                        AccountId = AccountId,
+                        OrderId = orderId,
+                        OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
+                        Side = side,
+                        Price = double.Parse((string)data["tradePrice"], CultureInfo.InvariantCulture),
+                        Quantity = double.Parse((string)data["tradeVolume"], CultureInfo.InvariantCulture),
+                        DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                    });
+                    if ((string)data["orderStatus"] == "filled")
+                        PushMessage(new MessageCloseOrder { OrderId = orderId });
+                    else
+                        PushMessage(new MessageOpenOrder((string)data["symbol"])
+                        {
+                            OrderId = orderId,
+                            AccountId = AccountId,
+                            OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
+                            Side = side,
+                            Price = isLimit ? double.Parse((string)data["orderPrice"], CultureInfo.InvariantCulture) : double.NaN,
+                            TotalQuantity = double.Parse((string)data["orderSize"], CultureInfo.InvariantCulture),
+                            FilledQuantity = double.Parse((string)data["execAmt"], CultureInfo.InvariantCulture),
+                            Status = OrderStatus.PartiallyFilled,
+                            OriginalStatus = (string)data["orderStatus"],
+                            TimeInForce = TimeInForce.GTC,
+                            LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                        });
+                    break;
+                case "cancellation":
+                    PushMessage(new MessageCloseOrder { OrderId = orderId });
+                    break;
             }
         }
 
@@ -120,7 +186,10 @@ namespace HuobiGlobalFullVendor
             try
             {
                 var orderId = (string)trading.SendSigned(HttpMethod.Post, "v1/order/orders/place", null, body, parameters.CancellationToken)["data"];
-                PushMessage(new MessageOpenOrder(parameters.SymbolId)
+                // A market order fills at once: its fill on the private stream (which may come before this answer)
+                // is its only news, so it is not pushed as opened to stay open.
+                if (parameters.OrderTypeId == OrderType.Limit)
+                    PushMessage(new MessageOpenOrder(parameters.SymbolId)
                 {
                     OrderId = orderId,
                     AccountId = AccountId,
@@ -214,15 +283,39 @@ namespace HuobiGlobalFullVendor
     internal class HuobiFuturesTradingConnector : HuobiFuturesConnector
     {
         public HuobiFuturesTradingConnector(HuobiTradingApifConnection connection) : base(connection) { }
+
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => LoadDerivativeBalances(token);
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
     }
 
     internal class HuobiSwapTradingConnector : HuobiSwapConnector
     {
         public HuobiSwapTradingConnector(HuobiTradingApisConnection connection) : base(connection) { }
+
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => LoadDerivativeBalances(token);
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
     }
 
     internal class HuobiSwapReverseTradingConnector : HuobiSwapReverseConnector
     {
         public HuobiSwapReverseTradingConnector(HuobiTradingApiiConnection connection) : base(connection) { }
+
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => LoadDerivativeBalances(token);
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => LoadDerivativePositions(token);
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => LoadDerivativeOrders(token);
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => DerivativeOrderTypes();
+        public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
+        public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
     }
 }
