@@ -2,6 +2,7 @@ namespace GateIOVendor
 {
     using System;
     using System.Net.WebSockets;
+    using System.Security.Cryptography;
     using System.Text;
     using System.Threading;
     using System.Threading.Tasks;
@@ -33,11 +34,26 @@ namespace GateIOVendor
 
         public void Unsubscribe(string channel, params string[] payload) => this.Send(channel, "unsubscribe", payload);
 
+        /// <summary>
+        /// A private (account) channel: the request carries auth {method, KEY, SIGN} with SIGN = hex HMAC-SHA512 of
+        /// "channel={channel}&amp;event=subscribe&amp;time={time}" under the API secret, as the exchange's v4 WebSocket
+        /// documents it.
+        /// </summary>
+        public void SubscribeSigned(string channel, string apiKey, string secret, params string[] payload)
+        {
+            long time = DateTimeOffset.UtcNow.ToUnixTimeSeconds();
+            using var hmac = new HMACSHA512(Encoding.UTF8.GetBytes(secret));
+            string sign = Convert.ToHexString(hmac.ComputeHash(Encoding.UTF8.GetBytes($"channel={channel}&event=subscribe&time={time}"))).ToLowerInvariant();
+            this.Send(JsonConvert.SerializeObject(new { time, channel, @event = "subscribe", payload, auth = new { method = "api_key", KEY = apiKey, SIGN = sign } }));
+        }
+
         private void Send(string channel, string @event, string[] payload)
+            => this.Send(JsonConvert.SerializeObject(new { time = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), channel, @event, payload }));
+
+        private void Send(string json)
         {
             if (!this.IsOpen)
                 return;
-            var json = JsonConvert.SerializeObject(new { time = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), channel, @event, payload });
             this.sendLock.Wait();
             try
             {

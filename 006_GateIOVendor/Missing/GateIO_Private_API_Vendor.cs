@@ -17,7 +17,7 @@ namespace GateIOVendor
     /// open orders, placing limit and market orders (spot: POST /spot/orders; futures: POST /futures/{settle}/orders
     /// with a signed size) and cancelling them.
     /// </summary>
-    internal class GateIO_Private_API_Vendor : GateIO_Public_API_Vendor
+    internal partial class GateIO_Private_API_Vendor : GateIO_Public_API_Vendor
     {
         protected readonly PrivateAPISettings PrivateSettings;
         private readonly ConcurrentDictionary<string, MessageOpenOrder> openOrders = new();
@@ -43,6 +43,7 @@ namespace GateIOVendor
                 return ConnectionResult.CreateFail(error);
             }
 
+            this.SubscribeAccountChannels();
             return result;
         }
 
@@ -71,6 +72,7 @@ namespace GateIOVendor
                     return false;
                 if (f == null)
                     continue;
+                this.futuresUserId ??= (string)f["user"];
                 double total = D(f["total"]), available = D(f["available"]);
                 loaded.Add(new MessageCryptoAssetBalances { AccountId = this.AccountId, AssetId = ((string)f["currency"] ?? settle).ToUpperInvariant(), TotalBalance = total, AvailableBalance = available, ReservedBalance = total - available, Equity = total + D(f["unrealised_pnl"]) });
             }

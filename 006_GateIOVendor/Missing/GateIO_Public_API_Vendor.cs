@@ -24,7 +24,7 @@ namespace GateIOVendor
         protected readonly GateIO_Public_API_Client Client;
         protected readonly ConcurrentDictionary<string, JObject> SpotPairs = new();
         protected readonly ConcurrentDictionary<string, (string Settle, JObject Contract)> Contracts = new();
-        private readonly ConcurrentDictionary<string, GateIOStream> streams = new();
+        protected readonly ConcurrentDictionary<string, GateIOStream> streams = new();
         private readonly ConcurrentDictionary<string, int> subscriptions = new();
 
         public GateIO_Public_API_Vendor(GateIO_Public_API_Client client) => this.Client = client;

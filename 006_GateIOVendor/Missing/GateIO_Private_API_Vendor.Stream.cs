@@ -1,0 +1,196 @@
+namespace GateIOVendor
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Linq;
+    using System.Threading;
+    using global::GateIOVendor.API.Websocket;
+    using Newtonsoft.Json.Linq;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.BusinessLayer.Integration;
+    using static GateIO_Public_API_Client;
+
+    /// <summary>
+    /// The keyed vendor's account stream, positions and trade history. After Connect it subscribes, signed, the private
+    /// channels the part's private client names (spot orders and user trades on the spot stream; futures orders, user
+    /// trades and positions on each settle's stream, scoped to the user id) for the loaded pairs and contracts, and turns
+    /// their pushes into the core's order, trade and position messages: an order's fill or the exchange's cancel reaches
+    /// the core as an updated open order, then a close with its order-history entry.
+    /// </summary>
+    internal partial class GateIO_Private_API_Vendor
+    {
+        private string futuresUserId;
+
+        /// <summary>Futures channels are scoped to the user: the futures account's "user", else the pass phrase.</summary>
+        private string UserId => this.futuresUserId ?? this.PrivateSettings.PassPhrase;
+
+        private void SubscribeAccountChannels()
+        {
+            string key = this.PrivateSettings.ApiKey, secret = this.PrivateSettings.ApiSecretKey;
+            if (this.streams.TryGetValue("spot", out var spot) && !this.SpotPairs.IsEmpty)
+            {
+                var pairs = this.SpotPairs.Keys.ToArray();
+                spot.SubscribeSigned(GateIOWebsocketChannels.SpotOrders, key, secret, pairs);
+                spot.SubscribeSigned(GateIOWebsocketChannels.SpotUserTrades, key, secret, pairs);
+            }
+
+            foreach (var settle in this.Settles)
+            {
+                var names = this.Contracts.Values.Where(c => c.Settle == settle).Select(c => (string)c.Contract["name"]).ToArray();
+                if (!this.streams.TryGetValue(settle, out var stream) || names.Length == 0 || string.IsNullOrEmpty(this.UserId))
+                    continue;
+                var payload = new[] { this.UserId }.Concat(names).ToArray();
+                foreach (var channel in new[] { GateIOWebsocketChannels.FuturesOrders, GateIOWebsocketChannels.FuturesUserTrades, GateIOWebsocketChannels.FuturesPositions })
+                    stream.SubscribeSigned(channel, key, secret, payload);
+            }
+        }
+
+        protected override void OnStreamMessage(string market, JObject message)
+        {
+            var items = message["result"] is JArray array ? array.OfType<JObject>() : Enumerable.Empty<JObject>();
+            switch ((string)message["channel"])
+            {
+                case GateIOWebsocketChannels.SpotOrders:
+                    foreach (var o in items)
+                        this.OnOrder(this.CreateSpotOrder(o), (string)o["event"] == "finish", (string)o["finish_as"]);
+                    break;
+                case GateIOWebsocketChannels.FuturesOrders:
+                    foreach (var o in items)
+                        this.OnOrder(this.CreateFuturesOrder(o, market), (string)o["status"] == "finished", (string)o["finish_as"]);
+                    break;
+                case GateIOWebsocketChannels.SpotUserTrades:
+                    foreach (var t in items)
+                        this.PushMessage(this.CreateSpotTrade(t));
+                    break;
+                case GateIOWebsocketChannels.FuturesUserTrades:
+                    foreach (var t in items)
+                        this.PushMessage(this.CreateFuturesTrade(t, market));
+                    break;
+                case GateIOWebsocketChannels.FuturesPositions:
+                    foreach (var p in items)
+                    {
+                        var position = this.CreatePosition(p, market);
+                        this.PushMessage(position.Quantity == 0 ? new MessageClosePosition { PositionId = position.PositionId } : position);
+                    }
+
+                    break;
+                default:
+                    base.OnStreamMessage(market, message);
+                    break;
+            }
+        }
+
+        /// <summary>
+        /// A pushed order: while it rests it is (re)sent as open (filled quantity and status as the exchange has them);
+        /// once finished it leaves the pending orders and its history entry says how it ended.
+        /// </summary>
+        private void OnOrder(MessageOpenOrder order, bool finished, string finishAs)
+        {
+            if (!finished)
+            {
+                this.openOrders[order.OrderId] = order;
+                this.PushMessage(order);
+                return;
+            }
+
+            this.openOrders.TryRemove(order.OrderId, out _);
+            this.PushMessage(new MessageCloseOrder { OrderId = order.OrderId });
+            this.PushMessage(new MessageOrderHistory(order) { Status = finishAs == "filled" ? OrderStatus.Filled : OrderStatus.Cancelled });
+        }
+
+        private string OrderTypeOf(string orderId) => orderId != null && this.openOrders.TryGetValue(orderId, out var o) ? o.OrderTypeId : null;
+
+        private MessageTrade CreateSpotTrade(JObject t) => new((string)t["currency_pair"])
+        {
+            TradeId = (string)t["id"],
+            AccountId = this.AccountId,
+            OrderId = (string)t["order_id"],
+            OrderTypeId = this.OrderTypeOf((string)t["order_id"]),
+            Side = (string)t["side"] == "sell" ? Side.Sell : Side.Buy,
+            Price = D(t["price"]),
+            Quantity = D(t["amount"]),
+            DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)D(t["create_time_ms"])).UtcDateTime,
+            Fee = new PnLItem { AssetID = (string)t["fee_currency"], Value = D(t["fee"]) }
+        };
+
+        /// <summary>A futures fill: signed size in contracts (negative sells), fee in the settle currency.</summary>
+        private MessageTrade CreateFuturesTrade(JObject t, string settle)
+        {
+            double size = D(t["size"]);
+            string symbolId = ContractId((string)t["contract"], settle);
+            return new MessageTrade(symbolId)
+            {
+                TradeId = (string)t["id"],
+                AccountId = this.AccountId,
+                OrderId = (string)t["order_id"],
+                PositionId = symbolId,
+                OrderTypeId = this.OrderTypeOf((string)t["order_id"]),
+                Side = size < 0 ? Side.Sell : Side.Buy,
+                Price = D(t["price"]),
+                Quantity = Math.Abs(size),
+                DateTime = DateTimeOffset.FromUnixTimeMilliseconds(t["create_time_ms"] != null ? (long)D(t["create_time_ms"]) : (long)(D(t["create_time"]) * 1000)).UtcDateTime,
+                Fee = new PnLItem { AssetID = settle.ToUpperInvariant(), Value = D(t["fee"]) }
+            };
+        }
+
+        /// <summary>A contract's position (one per contract): signed size in contracts, entry and liquidation price.</summary>
+        private MessageOpenPosition CreatePosition(JObject p, string settle)
+        {
+            double size = D(p["size"]);
+            string symbolId = ContractId((string)p["contract"], settle);
+            return new MessageOpenPosition(symbolId)
+            {
+                PositionId = symbolId,
+                AccountId = this.AccountId,
+                Side = size < 0 ? Side.Sell : Side.Buy,
+                Quantity = Math.Abs(size),
+                OpenPrice = D(p["entry_price"]),
+                LiquidationPrice = p["liq_price"] != null ? D(p["liq_price"]) : double.NaN,
+                OpenTime = DateTimeOffset.FromUnixTimeSeconds((long)D(p["open_time"])).UtcDateTime
+            };
+        }
+
+        public override IList<MessageOpenPosition> GetPositions(CancellationToken token)
+        {
+            var result = new List<MessageOpenPosition>();
+            foreach (var settle in this.Settles)
+            {
+                var rows = this.Client.Get($"/futures/{settle}/positions", null, token, out _);
+                foreach (var p in (rows ?? new JArray()).OfType<JObject>().Where(p => D(p["size"]) != 0))
+                    result.Add(this.CreatePosition(p, settle));
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// The account's fills between From and To: spot /spot/my_trades, futures /futures/{settle}/my_trades_timerange
+        /// (from/to in seconds, 100 a page, newest first; a full page asks again up to its oldest fill).
+        /// </summary>
+        public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
+        {
+            var token = parameters.CancellationToken;
+            long from = new DateTimeOffset(parameters.From.ToUniversalTime()).ToUnixTimeSeconds();
+            long to = new DateTimeOffset((parameters.To == default ? DateTime.UtcNow : parameters.To).ToUniversalTime()).ToUnixTimeSeconds();
+            var trades = new Dictionary<string, MessageTrade>();
+            if (this.Settings.Products.UseSpot)
+                this.LoadTrades("/spot/my_trades", from, to, token, this.CreateSpotTrade, trades);
+            foreach (var settle in this.Settles)
+                this.LoadTrades($"/futures/{settle}/my_trades_timerange", from, to, token, t => this.CreateFuturesTrade(t, settle), trades);
+            return trades.Values.Where(t => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(t.SymbolId)).OrderBy(t => t.DateTime).ToList();
+        }
+
+        private void LoadTrades(string path, long from, long to, CancellationToken token, Func<JObject, MessageTrade> create, Dictionary<string, MessageTrade> trades)
+        {
+            const int limit = 100;
+            while (!token.IsCancellationRequested)
+            {
+                var page = (this.Client.Get(path, $"from={from}&to={to}&limit={limit}", token, out _) ?? new JArray()).OfType<JObject>().Select(create).ToList();
+                int added = page.Count(t => trades.TryAdd(t.SymbolId + "|" + t.TradeId, t));
+                if (page.Count < limit || added == 0)
+                    break;
+                to = new DateTimeOffset(page.Min(t => t.DateTime)).ToUnixTimeSeconds();
+            }
+        }
+    }
+}
