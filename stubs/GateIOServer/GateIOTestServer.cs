@@ -12,11 +12,12 @@ using ExchangeServers;
 
 namespace GateIOServer;
 
-public sealed class GateIOTestServer : LocalServer
+public sealed partial class GateIOTestServer : LocalServer
 {
     public sealed record OrderRow(string Id, string Market, string Symbol, string Side, string Type, double Price, double Amount)
     {
         public bool Open { get; set; } = true;
+        public double Left { get; set; } = Amount;
     }
 
     private readonly string apiKey, secret;
@@ -79,6 +80,11 @@ public sealed class GateIOTestServer : LocalServer
         string channel = (string)json?["channel"], ev = (string)json?["event"];
         string payload = json?["payload"] is JsonArray a && a.Count > 0 ? (string)a[0] : null;
         var keys = subscriptions.GetOrAdd(session, _ => new());
+        if (ev == "subscribe" && PrivateChannels.Contains(channel))
+        {
+            SubscribePrivate(session, json, keys);
+            return;
+        }
         if (ev == "subscribe" && payload != null)
             keys[channel + "|" + payload] = 0;
         else if (ev == "unsubscribe" && payload != null)
@@ -106,7 +112,7 @@ public sealed class GateIOTestServer : LocalServer
     private JsonObject SpotOrder(OrderRow o) => new()
     {
         ["id"] = o.Id, ["currency_pair"] = o.Symbol, ["side"] = o.Side, ["type"] = o.Type, ["price"] = Num(o.Price), ["amount"] = Num(o.Amount),
-        ["left"] = Num(o.Amount), ["time_in_force"] = "gtc", ["status"] = o.Open ? "open" : "cancelled", ["create_time_ms"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+        ["left"] = Num(o.Left), ["time_in_force"] = "gtc", ["status"] = o.Open ? "open" : "cancelled", ["create_time_ms"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
     };
 
     protected override HttpResponseData OnHttp(HttpRequestData r)
@@ -149,7 +155,7 @@ public sealed class GateIOTestServer : LocalServer
             case ("GET", "/spot/accounts"):
                 return Ok(new JsonArray(spotAccounts.Select(a => (JsonNode)new JsonObject { ["currency"] = a.Key, ["available"] = Num(a.Value.Available), ["locked"] = Num(a.Value.Locked) }).ToArray()));
             case ("GET", "/futures/usdt/accounts"):
-                return Ok(new JsonObject { ["currency"] = "USDT", ["total"] = "0", ["available"] = "0", ["unrealised_pnl"] = "0" });
+                return Ok(new JsonObject { ["user"] = long.Parse(UserId), ["currency"] = "USDT", ["total"] = "0", ["available"] = "0", ["unrealised_pnl"] = "0" });
             case ("GET", "/futures/usdt/orders"):
                 return Ok(new JsonArray());
             case ("GET", "/spot/open_orders"):
@@ -168,6 +174,8 @@ public sealed class GateIOTestServer : LocalServer
                 // A market order fills at once; a limit order rests.
                 o.Open = o.Type == "limit";
                 orders[o.Id] = o;
+                if (o.Open)
+                    PushOrder(o, "put", null);
                 var reply = SpotOrder(o);
                 reply["status"] = o.Open ? "open" : "closed";
                 return new HttpResponseData(201, reply.ToJsonString());
@@ -185,6 +193,8 @@ public sealed class GateIOTestServer : LocalServer
                 double price = double.Parse((string)b["price"], CultureInfo.InvariantCulture);
                 var o = new OrderRow(Interlocked.Increment(ref nextId).ToString(), "futures", contract, size < 0 ? "sell" : "buy", price == 0 ? "market" : "limit", price, Math.Abs(size)) { Open = price != 0 };
                 orders[o.Id] = o;
+                if (o.Open)
+                    PushOrder(o, "put", null);
                 return new HttpResponseData(201, new JsonObject
                 {
                     ["id"] = long.Parse(o.Id), ["contract"] = contract, ["size"] = size, ["left"] = size, ["price"] = (string)b["price"], ["tif"] = (string)b["tif"],
@@ -199,6 +209,7 @@ public sealed class GateIOTestServer : LocalServer
             if (!orders.TryGetValue(id, out var o) || !o.Open || o.Market != "futures")
                 return Fail(404, "ORDER_NOT_FOUND", "Order not found");
             o.Open = false;
+            PushOrder(o, "finish", "cancelled");
             return Ok(new JsonObject { ["id"] = long.Parse(o.Id), ["contract"] = o.Symbol, ["status"] = "finished", ["finish_as"] = "cancelled" });
         }
 
@@ -208,9 +219,10 @@ public sealed class GateIOTestServer : LocalServer
             if (!orders.TryGetValue(id, out var o) || !o.Open || o.Symbol != q.GetValueOrDefault("currency_pair"))
                 return Fail(404, "ORDER_NOT_FOUND", "Order not found");
             o.Open = false;
+            PushOrder(o, "finish", "cancelled");
             return Ok(SpotOrder(o));
         }
 
-        return Fail(404, "NOT_FOUND", method + " " + path);
+        return AccountRoute(method, path, q) ?? Fail(404, "NOT_FOUND", method + " " + path);
     }
 }

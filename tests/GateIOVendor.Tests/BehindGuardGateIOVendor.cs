@@ -104,6 +104,8 @@ public sealed class BehindGuardGateIOVendor : Vendor
     public override IList<MessageExchange> GetExchanges(CancellationToken token) => this.vendor.GetExchanges(token);
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => this.vendor.GetAllowedOrderTypes(token);
     public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => this.vendor.GetPendingOrders(token);
+    public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => this.vendor.GetPositions(token);
+    public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => this.vendor.GetTrades(parameters);
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => this.vendor.PlaceOrder(parameters);
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => this.vendor.CancelOrder(parameters);
     public override void SubscribeSymbol(SubscribeQuotesParameters parameters) => this.vendor.SubscribeSymbol(parameters);

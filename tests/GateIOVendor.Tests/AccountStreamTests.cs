@@ -1,0 +1,67 @@
+using GateIOVendor.API.Websocket;
+using TradingPlatform.BusinessLayer;
+
+namespace GateIOVendor.Tests;
+
+/// <summary>The keyed connection's private stream: fills and exchange-side cancels, futures positions, trade history.</summary>
+[Collection(GateIOCollection.Name)]
+public sealed class AccountStreamTests
+{
+    private readonly GateIOFixture fixture;
+
+    public AccountStreamTests(GateIOFixture fixture) => this.fixture = fixture;
+
+    private Order Place(string symbolId, Side side, double price, double quantity)
+    {
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Private.BusinessObjects.GetSymbol(symbolId), Account = fixture.Private.BusinessObjects.Accounts.Single(),
+            Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) != null, "the order");
+        return Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id);
+    }
+
+    [Fact]
+    public void SpotFillAndExchangeCancel_ReachTheCore()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotOrders, "ETH_USDT") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotUserTrades, "ETH_USDT"), "the signed order channels");
+        var order = Place("ETH_USDT", Side.Buy, 1800, 0.5);
+
+        fixture.Server.Fill(order.Id, 0.2, 1799.5);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(order.Id, fixture.Private.Id)?.FilledQuantity == 0.2, "the partial fill");
+        Assert.Equal(OrderStatus.PartiallyFilled, Core.Instance.GetOrderById(order.Id, fixture.Private.Id).Status);
+        fixture.WaitFor(() => fixture.Private.BusinessObjects.Trades.Any(t => t.OrderId == order.Id), "the trade");
+        var trade = fixture.Private.BusinessObjects.Trades.Single(t => t.OrderId == order.Id);
+        Assert.Equal((Side.Buy, 1799.5, 0.2, "USDT"), (trade.Side, trade.Price, trade.Quantity, trade.Fee.AssetID));
+
+        fixture.Server.CancelByExchange(order.Id);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(order.Id, fixture.Private.Id) == null, "the exchange's cancel");
+        Assert.Equal(0, fixture.Server.RejectedSubscriptions);
+    }
+
+    [Fact]
+    public void FuturesFills_OpenAPositionAndAreInTheTradeHistory()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesPositions, "BTC_USDT"), "the user's futures channels");
+        var from = DateTime.UtcNow.AddMinutes(-1);
+        var order = Place("BTC_USDT.usdt", Side.Buy, 40000, 4);
+        fixture.Server.Fill(order.Id, 1, 40000);
+        fixture.Server.Fill(order.Id, 3, 39990);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(order.Id, fixture.Private.Id) == null, "the filled order to leave");
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id)?.Quantity == 4, "the position");
+        var position = Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id);
+        Assert.Equal((Side.Buy, 39992.5), (position.Side, position.OpenPrice));
+        Assert.Equal((4d, 39992.5), fixture.Private.Vendor.GetPositions(CancellationToken.None).Select(p => (p.Quantity, p.OpenPrice)).Single());
+
+        var trades = fixture.Private.Vendor.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1), CancellationToken = CancellationToken.None })
+            .Where(t => t.OrderId == order.Id).ToArray();
+        Assert.Equal(new[] { (1d, 40000d), (3d, 39990d) }, trades.Select(t => (t.Quantity, t.Price)).ToArray());
+
+        // Selling it all closes the position.
+        var close = Place("BTC_USDT.usdt", Side.Sell, 41000, 4);
+        fixture.Server.Fill(close.Id, 4, 41000);
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
+    }
+}
