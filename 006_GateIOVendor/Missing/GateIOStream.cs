@@ -88,7 +88,10 @@ namespace GateIOVendor
                     {
                         var json = JObject.Parse(message);
                         var ev = (string)json["event"];
-                        if (ev == "update" || ev == "all")
+                        // A refused request (e.g. a private channel's signature) is logged, as the part's clients do.
+                        if (json["error"] is JObject error && error.HasValues)
+                            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log($"{json["channel"]}: {error.ToString(Formatting.None)}", TradingPlatform.BusinessLayer.LoggingLevel.Error);
+                        else if (ev == "update" || ev == "all")
                             this.onMessage(json);
                     }
                     catch (Exception)

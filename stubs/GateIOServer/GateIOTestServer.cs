@@ -157,7 +157,7 @@ public sealed partial class GateIOTestServer : LocalServer
             case ("GET", "/futures/usdt/accounts"):
                 return Ok(new JsonObject { ["user"] = long.Parse(UserId), ["currency"] = "USDT", ["total"] = "0", ["available"] = "0", ["unrealised_pnl"] = "0" });
             case ("GET", "/futures/usdt/orders"):
-                return Ok(new JsonArray());
+                return Ok(new JsonArray(orders.Values.Where(o => o.Open && o.Market == "futures" && q.GetValueOrDefault("status") == "open").Select(o => (JsonNode)FuturesOrder(o, null)).ToArray()));
             case ("GET", "/spot/open_orders"):
                 return Ok(new JsonArray(orders.Values.Where(o => o.Open && o.Market == "spot").GroupBy(o => o.Symbol)
                     .Select(g => (JsonNode)new JsonObject { ["currency_pair"] = g.Key, ["total"] = g.Count(), ["orders"] = new JsonArray(g.Select(o => (JsonNode)SpotOrder(o)).ToArray()) }).ToArray()));
