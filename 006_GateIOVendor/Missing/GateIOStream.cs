@@ -35,16 +35,17 @@ namespace GateIOVendor
         public void Unsubscribe(string channel, params string[] payload) => this.Send(channel, "unsubscribe", payload);
 
         /// <summary>
-        /// A private (account) channel: the request carries auth {method, KEY, SIGN} with SIGN = hex HMAC-SHA512 of
-        /// "channel={channel}&amp;event=subscribe&amp;time={time}" under the API secret, as the exchange's v4 WebSocket
-        /// documents it.
+        /// A private (account) channel: the request carries auth {method, KEY, SIGN}, SIGN a hex HMAC-SHA512 under the
+        /// API secret; the method and the signed text are built from the part's hidden accessors as its own login does.
         /// </summary>
         public void SubscribeSigned(string channel, string apiKey, string secret, params string[] payload)
         {
             long time = DateTimeOffset.UtcNow.ToUnixTimeSeconds();
+            if (payload == null || payload.Length == 0)
+                payload = new[] { a.ac.냲() };
             using var hmac = new HMACSHA512(Encoding.UTF8.GetBytes(secret));
-            string sign = Convert.ToHexString(hmac.ComputeHash(Encoding.UTF8.GetBytes($"channel={channel}&event=subscribe&time={time}"))).ToLowerInvariant();
-            this.Send(JsonConvert.SerializeObject(new { time, channel, @event = "subscribe", payload, auth = new { method = "api_key", KEY = apiKey, SIGN = sign } }));
+            string sign = Convert.ToHexString(hmac.ComputeHash(Encoding.UTF8.GetBytes($"{a.ac.냷()}{channel}{a.ac.냊()}{time}"))).ToLowerInvariant();
+            this.Send(JsonConvert.SerializeObject(new { time, channel, @event = "subscribe", payload, auth = new { method = a.ac.낧(), KEY = apiKey, SIGN = sign } }));
         }
 
         private void Send(string channel, string @event, string[] payload)

@@ -13,6 +13,10 @@ namespace a
         internal static string 낭() => "{낭}";
         internal static string 넌() => "{넌}";
         internal static string 냶() => "{냶}";
+        internal static string 냷() => "{냷}";
+        internal static string 냊() => "{냊}";
+        internal static string 낧() => "{낧}";
+        internal static string 냲() => "{냲}";
     }
 }
 

@@ -1,6 +1,7 @@
 // Stands in for the Gate.io exchange's account side: the signed private v4 WebSocket channels (spot.orders,
 // spot.usertrades, futures.orders, futures.usertrades, futures.positions; auth {method, KEY, SIGN} with
-// SIGN = hex(HMAC-SHA512(secret, "channel=<channel>&event=subscribe&time=<time>")), futures ones scoped to the user id),
+// SIGN = hex(HMAC-SHA512(secret, SignPrefix + channel + SignMiddle + time)), method AuthMethod, the three texts set by
+// the caller as the vendor's own hidden strings give them; futures ones scoped to the user id),
 // the exchange's own fills and cancels of resting orders pushed on them, USDT-settled positions kept from the fills,
 // and the REST routes of positions and the account's fills (spot /spot/my_trades, futures
 // /futures/usdt/my_trades_timerange, from/to in seconds, newest first, limit a page).
@@ -21,14 +22,17 @@ public sealed partial class GateIOTestServer
     private readonly ConcurrentDictionary<string, (long Size, double Entry)> positions = new();
 
     public int RejectedSubscriptions;
+    public string AuthMethod { get; set; } = "";
+    public string SignPrefix { get; set; } = "";
+    public string SignMiddle { get; set; } = "";
 
     private void SubscribePrivate(WebSocketSession session, JsonObject json, ConcurrentDictionary<string, byte> keys)
     {
         string channel = (string)json["channel"];
         long time = (long)json["time"];
         var payload = (json["payload"] as JsonArray ?? new JsonArray()).Select(p => (string)p).ToList();
-        string sign = Convert.ToHexString(HMACSHA512.HashData(Encoding.UTF8.GetBytes(secret), Encoding.UTF8.GetBytes($"channel={channel}&event=subscribe&time={time}"))).ToLowerInvariant();
-        string error = (string)json["auth"]?["method"] != "api_key" || (string)json["auth"]?["KEY"] != apiKey || (string)json["auth"]?["SIGN"] != sign ? "Signature mismatch"
+        string sign = Convert.ToHexString(HMACSHA512.HashData(Encoding.UTF8.GetBytes(secret), Encoding.UTF8.GetBytes(SignPrefix + channel + SignMiddle + time))).ToLowerInvariant();
+        string error = (string)json["auth"]?["method"] != AuthMethod || (string)json["auth"]?["KEY"] != apiKey || (string)json["auth"]?["SIGN"] != sign ? "Signature mismatch"
             : channel.StartsWith("futures.") && (payload.Count < 2 || payload[0] != UserId) ? "Invalid user id"
             : payload.Count == 0 ? "Empty payload" : null;
         if (error != null)

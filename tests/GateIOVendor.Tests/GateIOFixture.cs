@@ -20,6 +20,9 @@ public sealed class GateIOFixture : IDisposable
 
     public GateIOFixture()
     {
+        Server.AuthMethod = global::a.ac.낧();
+        Server.SignPrefix = global::a.ac.냷();
+        Server.SignMiddle = global::a.ac.냊();
         Server.AddPair("BTC_USDT", "BTC", "USDT", 1, 4, 0.0001);
         Server.AddPair("ETH_USDT", "ETH", "USDT", 2, 3, 0.001);
         Server.AddContract("BTC_USDT", 0.0001, 0.1);
