@@ -2,6 +2,7 @@ namespace GateIOVendor
 {
     using System;
     using System.Net.WebSockets;
+    using System.Security.Cryptography;
     using System.Text;
     using System.Threading;
     using System.Threading.Tasks;
@@ -33,11 +34,27 @@ namespace GateIOVendor
 
         public void Unsubscribe(string channel, params string[] payload) => this.Send(channel, "unsubscribe", payload);
 
+        /// <summary>
+        /// A private (account) channel: the request carries auth {method, KEY, SIGN}, SIGN a hex HMAC-SHA512 under the
+        /// API secret; the method and the signed text are built from the part's hidden accessors as its own login does.
+        /// </summary>
+        public void SubscribeSigned(string channel, string apiKey, string secret, params string[] payload)
+        {
+            long time = DateTimeOffset.UtcNow.ToUnixTimeSeconds();
+            if (payload == null || payload.Length == 0)
+                payload = new[] { a.ac.냲() };
+            using var hmac = new HMACSHA512(Encoding.UTF8.GetBytes(secret));
+            string sign = Convert.ToHexString(hmac.ComputeHash(Encoding.UTF8.GetBytes($"{a.ac.냷()}{channel}{a.ac.냊()}{time}"))).ToLowerInvariant();
+            this.Send(JsonConvert.SerializeObject(new { time, channel, @event = "subscribe", payload, auth = new { method = a.ac.낧(), KEY = apiKey, SIGN = sign } }));
+        }
+
         private void Send(string channel, string @event, string[] payload)
+            => this.Send(JsonConvert.SerializeObject(new { time = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), channel, @event, payload }));
+
+        private void Send(string json)
         {
             if (!this.IsOpen)
                 return;
-            var json = JsonConvert.SerializeObject(new { time = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), channel, @event, payload });
             this.sendLock.Wait();
             try
             {
@@ -72,7 +89,10 @@ namespace GateIOVendor
                     {
                         var json = JObject.Parse(message);
                         var ev = (string)json["event"];
-                        if (ev == "update" || ev == "all")
+                        // A refused request (e.g. a private channel's signature) is logged, as the part's clients do.
+                        if (json["error"] is JObject error && error.HasValues)
+                            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log($"{json["channel"]}: {error.ToString(Formatting.None)}", TradingPlatform.BusinessLayer.LoggingLevel.Error);
+                        else if (ev == "update" || ev == "all")
                             this.onMessage(json);
                     }
                     catch (Exception)
