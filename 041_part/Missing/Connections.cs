@@ -208,57 +208,34 @@ namespace HuobiGlobalFullVendor
     }
 
     /// <summary>
-    /// The market WebSocket: frames are JSON, gzip-compressed by the exchange; {"ping":n} is answered {"pong":n};
-    /// a subscription ({"sub":topic,"id":id}) waits for its reply (the part's HuobiGlobalSubscribeResponseWaiter);
-    /// pushes carry the topic in "ch" and the data in "tick".
+    /// The WebSocket plumbing the market and private streams share: the socket, the serialized sends, the receive loop
+    /// (frames assembled, gzip or UTF-8 decoded, a handler's exception logged) and the close.
     /// </summary>
-    internal sealed class HuobiMarketStream : IDisposable
+    internal abstract class HuobiStreamBase : IDisposable
     {
-        private readonly Uri uri;
+        protected readonly Uri uri;
         private readonly ClientWebSocket socket = new();
         private readonly CancellationTokenSource stop = new();
         private readonly SemaphoreSlim sendLock = new(1, 1);
-        private readonly Dictionary<long, HuobiGlobalSubscribeResponseWaiter> waiters = new();
-        private long lastId;
 
-        public HuobiMarketStream(Uri uri) => this.uri = uri;
+        protected HuobiStreamBase(Uri uri) => this.uri = uri;
 
         public event Action<string, JToken> Data;
 
         public bool IsOpen => socket.State == WebSocketState.Open;
 
-        public void Connect(CancellationToken token)
+        /// <summary>Connects the socket and starts the receive loop.</summary>
+        protected void Open(CancellationToken token)
         {
             socket.ConnectAsync(uri, token).GetAwaiter().GetResult();
             _ = Task.Run(ReceiveLoop);
         }
 
-        public void Subscribe(string topic, CancellationToken token) => Request("sub", topic, token);
+        protected void RaiseData(string channel, JToken data) => Data?.Invoke(channel, data);
 
-        public void Unsubscribe(string topic, CancellationToken token) => Request("unsub", topic, token);
+        protected abstract void OnMessage(string text);
 
-        private void Request(string operation, string topic, CancellationToken token)
-        {
-            var id = Interlocked.Increment(ref lastId);
-            var waiter = new HuobiGlobalSubscribeResponseWaiter(id);
-            lock (waiters)
-                waiters[id] = waiter;
-            try
-            {
-                Send(new JObject { [operation] = topic, ["id"] = id.ToString() }.ToString(Formatting.None));
-                if (!waiter.WaitForResponse(TimeSpan.FromSeconds(10), token))
-                    throw new HuobiApiException($"No answer to {operation} {topic}");
-                if (waiter.Response.Status != "ok")
-                    throw new HuobiApiException(waiter.Response.ErrorMessage ?? waiter.Response.ErrorCode);
-            }
-            finally
-            {
-                lock (waiters)
-                    waiters.Remove(id);
-            }
-        }
-
-        private void Send(string text)
+        protected void Send(string text)
         {
             sendLock.Wait();
             try
@@ -315,7 +292,62 @@ namespace HuobiGlobalFullVendor
             return Encoding.UTF8.GetString(bytes);
         }
 
-        private void OnMessage(string text)
+        public void Dispose()
+        {
+            stop.Cancel();
+            try
+            {
+                if (socket.State == WebSocketState.Open)
+                    socket.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None).Wait(1000);
+            }
+            catch
+            {
+                // already gone
+            }
+            socket.Dispose();
+        }
+    }
+
+    /// <summary>
+    /// The market WebSocket: frames are JSON, gzip-compressed by the exchange; {"ping":n} is answered {"pong":n};
+    /// a subscription ({"sub":topic,"id":id}) waits for its reply (the part's HuobiGlobalSubscribeResponseWaiter);
+    /// pushes carry the topic in "ch" and the data in "tick".
+    /// </summary>
+    internal sealed class HuobiMarketStream : HuobiStreamBase
+    {
+        private readonly Dictionary<long, HuobiGlobalSubscribeResponseWaiter> waiters = new();
+        private long lastId;
+
+        public HuobiMarketStream(Uri uri) : base(uri) { }
+
+        public void Connect(CancellationToken token) => Open(token);
+
+        public void Subscribe(string topic, CancellationToken token) => Request("sub", topic, token);
+
+        public void Unsubscribe(string topic, CancellationToken token) => Request("unsub", topic, token);
+
+        private void Request(string operation, string topic, CancellationToken token)
+        {
+            var id = Interlocked.Increment(ref lastId);
+            var waiter = new HuobiGlobalSubscribeResponseWaiter(id);
+            lock (waiters)
+                waiters[id] = waiter;
+            try
+            {
+                Send(new JObject { [operation] = topic, ["id"] = id.ToString() }.ToString(Formatting.None));
+                if (!waiter.WaitForResponse(TimeSpan.FromSeconds(10), token))
+                    throw new HuobiApiException($"No answer to {operation} {topic}");
+                if (waiter.Response.Status != "ok")
+                    throw new HuobiApiException(waiter.Response.ErrorMessage ?? waiter.Response.ErrorCode);
+            }
+            finally
+            {
+                lock (waiters)
+                    waiters.Remove(id);
+            }
+        }
+
+        protected override void OnMessage(string text)
         {
             var json = JObject.Parse(text);
             if (json["ping"] != null)
@@ -326,7 +358,7 @@ namespace HuobiGlobalFullVendor
 
             if (json["ch"] != null && json["tick"] != null)
             {
-                Data?.Invoke((string)json["ch"], json["tick"]);
+                RaiseData((string)json["ch"], json["tick"]);
                 return;
             }
 
@@ -341,21 +373,6 @@ namespace HuobiGlobalFullVendor
                     waiter.isFinish = true;
                 }
             }
-        }
-
-        public void Dispose()
-        {
-            stop.Cancel();
-            try
-            {
-                if (socket.State == WebSocketState.Open)
-                    socket.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None).Wait(1000);
-            }
-            catch
-            {
-                // already gone
-            }
-            socket.Dispose();
         }
     }
 }

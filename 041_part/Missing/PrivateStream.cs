@@ -6,9 +6,6 @@
 // topics (낰냈: "orders#*" for the order events, fills and cancellations); {"action":"ping"} is answered "pong";
 // pushes carry the topic in "ch" and the event in "data".
 using System.Collections.Concurrent;
-using System.IO.Compression;
-using System.Net.WebSockets;
-using System.Text;
 using HuobiGlobalVendor;
 using HuobiGlobalVendor.SignGeneration;
 using HuobiGlobalVendor.Trading;
@@ -18,33 +15,23 @@ using TradingPlatform.BusinessLayer;
 
 namespace HuobiGlobalFullVendor
 {
-    internal sealed class HuobiPrivateStream : IDisposable
+    internal sealed class HuobiPrivateStream : HuobiStreamBase
     {
-        private readonly Uri uri;
         private readonly string accessKey;
         private readonly string secretKey;
-        private readonly ClientWebSocket socket = new();
-        private readonly CancellationTokenSource stop = new();
-        private readonly SemaphoreSlim sendLock = new(1, 1);
         /// <summary>The answers awaited, by action and topic ("req auth", "sub orders#*").</summary>
         private readonly ConcurrentDictionary<string, TaskCompletionSource<JObject>> waiters = new();
 
-        public HuobiPrivateStream(Uri uri, string accessKey, string secretKey)
+        public HuobiPrivateStream(Uri uri, string accessKey, string secretKey) : base(uri)
         {
-            this.uri = uri;
             this.accessKey = accessKey;
             this.secretKey = secretKey;
         }
 
-        public event Action<string, JToken> Data;
-
-        public bool IsOpen => socket.State == WebSocketState.Open;
-
         /// <summary>Connects, signs in and subscribes the topics; a refusal throws with the exchange's message.</summary>
         public void Connect(CancellationToken token, params string[] topics)
         {
-            socket.ConnectAsync(uri, token).GetAwaiter().GetResult();
-            _ = Task.Run(ReceiveLoop);
+            Open(token);
 
             // One time for the signed parameters and the request, as the part's client does.
             var signatureVersion = Literals.SignatureVersionValue();
@@ -83,54 +70,7 @@ namespace HuobiGlobalFullVendor
                 throw new HuobiApiException((string)answer["message"] ?? $"{action} {channel}: {(string)answer["code"]}");
         }
 
-        private void Send(string text)
-        {
-            sendLock.Wait();
-            try
-            {
-                socket.SendAsync(Encoding.UTF8.GetBytes(text), WebSocketMessageType.Text, true, stop.Token).GetAwaiter().GetResult();
-            }
-            finally
-            {
-                sendLock.Release();
-            }
-        }
-
-        private async Task ReceiveLoop()
-        {
-            var buffer = new byte[64 * 1024];
-            var message = new MemoryStream();
-            try
-            {
-                while (socket.State == WebSocketState.Open && !stop.IsCancellationRequested)
-                {
-                    var result = await socket.ReceiveAsync(buffer, stop.Token);
-                    if (result.MessageType == WebSocketMessageType.Close)
-                        break;
-                    message.Write(buffer, 0, result.Count);
-                    if (!result.EndOfMessage)
-                        continue;
-                    var bytes = message.ToArray();
-                    message.SetLength(0);
-                    try
-                    {
-                        OnMessage(bytes.Length > 2 && bytes[0] == 0x1f && bytes[1] == 0x8b
-                            ? new StreamReader(new GZipStream(new MemoryStream(bytes), CompressionMode.Decompress), Encoding.UTF8).ReadToEnd()
-                            : Encoding.UTF8.GetString(bytes));
-                    }
-                    catch (Exception ex)
-                    {
-                        Core.Instance.Loggers.Log(ex);
-                    }
-                }
-            }
-            catch
-            {
-                // the connection ended
-            }
-        }
-
-        private void OnMessage(string text)
+        protected override void OnMessage(string text)
         {
             var json = JObject.Parse(text);
             var action = (string)json["action"];
@@ -138,24 +78,9 @@ namespace HuobiGlobalFullVendor
             if (action == "ping")
                 Send(new JObject { ["action"] = "pong", ["data"] = json["data"] }.ToString(Formatting.None));
             else if (action == "push" && channel != null)
-                Data?.Invoke(channel, json["data"]);
+                RaiseData(channel, json["data"]);
             else if (action != null && channel != null && waiters.TryRemove(action + " " + channel, out var waiter))
                 waiter.TrySetResult(json);
-        }
-
-        public void Dispose()
-        {
-            stop.Cancel();
-            try
-            {
-                if (socket.State == WebSocketState.Open)
-                    socket.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None).Wait(1000);
-            }
-            catch
-            {
-                // already gone
-            }
-            socket.Dispose();
         }
     }
 }
