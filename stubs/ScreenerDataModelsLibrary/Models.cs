@@ -8,13 +8,13 @@ using ScreenerDataModelsLibrary.Models.ScreenerOperands;
 namespace ScreenerDataModelsLibrary.Enums
 {
     // The members after the first line of each enum are the ones 046's screener panel names (its operand kinds, sides,
-    // parameter kinds and conditions).
+    // parameter kinds and conditions); where 070 sends a kind under another name, the panel's name is joined to it.
     public enum QScreenerOperandType { Value, Filter, Function,
-        Condition, Parameter }
-    public enum QScreenerOperandValueType { Double, Number, Numeric, Numerical, String, Boolean,
+        Condition = Filter, Parameter = Value }
+    public enum QScreenerOperandValueType { Double, Number = Double, Numeric, Numerical, String, Boolean,
         Indicator }
     public enum QScreenerOperandSide { Undefined, Left, Right,
-        LeftOperand, RightOperand, Both }
+        LeftOperand = Left, RightOperand = Right, Both = Undefined }
     public enum QScreenerParameterType { Number, Float, Enum, Selector,
         Period, Boolean, Multiselector, String }
     public enum QScreenerExpressionCondition
