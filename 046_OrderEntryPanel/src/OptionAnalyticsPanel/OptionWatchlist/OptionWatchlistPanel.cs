@@ -82,6 +82,12 @@ namespace OptionAnalyticsPanel.OptionWatchlist
         #region Properties
 
         public override Size DefaultSize => new Size(UnitSize.Width * 3, UnitSize.Height);
+        // The processor replays the fills from its active symbol's connection (as the option analytics panel joins them).
+        public override Symbol CurrentSymbol
+        {
+            get => base.CurrentSymbol;
+            set { base.CurrentSymbol = value; if (processor != null) processor.ActiveSymbol = value; }
+        }
         protected bool ShowWatchlistToolbar
         {
             get => showWatchlistToolbar;
