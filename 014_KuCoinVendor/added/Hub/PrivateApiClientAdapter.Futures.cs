@@ -105,24 +105,7 @@ namespace KuCoinVendor.Hub
                 body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
 
             var placed = this.futuresRest.Post<PlacedOrder>("/api/v1/orders", body, parameters.CancellationToken, out var error);
-            if (!string.IsNullOrEmpty(error))
-                return TradingOperationResult.CreateError(parameters.RequestId, error);
-
-            if (this.finishedOrders.ContainsKey(placed.OrderId))
-                return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
-            // The feed's "open" may have come first; it is not overwritten.
-            var open = this.openOrders.GetOrAdd(placed.OrderId, _ => this.CreateOpenOrder(new SpotOrderInfo
-            {
-                Id = placed.OrderId,
-                Symbol = parameters.SymbolId,
-                Side = (string)body["side"],
-                Type = (string)body["type"],
-                Price = market ? double.NaN : parameters.Price,
-                Size = (long)body["size"],
-                CreatedAt = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
-            }));
-            this.PushMessage(open);
-            return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
+            return this.Placed(parameters, placed, error, (string)body["side"], (string)body["type"], market, (long)body["size"]);
         }
 
         private TradingOperationResult CancelFuturesOrder(CancelOrderRequestParameters parameters)

@@ -120,6 +120,13 @@ namespace KuCoinVendor.Hub
                 body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
 
             var placed = this.privateRest.Post<PlacedOrder>("/api/v1/orders", body, parameters.CancellationToken, out var error);
+            return this.Placed(parameters, placed, error, body["side"], body["type"], market, parameters.Quantity);
+        }
+
+        /// <summary>The exchange's answer to a placing: an error, or the order kept (and pushed) as working unless the
+        /// feed has already finished it.</summary>
+        private TradingOperationResult Placed(PlaceOrderRequestParameters parameters, PlacedOrder placed, string error, string side, string type, bool market, double size)
+        {
             if (!string.IsNullOrEmpty(error))
                 return TradingOperationResult.CreateError(parameters.RequestId, error);
 
@@ -130,10 +137,10 @@ namespace KuCoinVendor.Hub
             {
                 Id = placed.OrderId,
                 Symbol = parameters.SymbolId,
-                Side = body["side"],
-                Type = body["type"],
+                Side = side,
+                Type = type,
                 Price = market ? double.NaN : parameters.Price,
-                Size = parameters.Quantity,
+                Size = size,
                 CreatedAt = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
             }));
             this.PushMessage(open);
