@@ -22,7 +22,8 @@ public class HotkeyTests
 
         // Ctrl+F5 runs its action: the application is asked to open "depth-panel"
         Assert.True(hotkeys.TryExecuteHotkey(this, new NativeKeyEventArgs(NativeKey.F5, NativeModifierKeys.Control)));
-        Assert.Contains(TestApplication.Commands, c => c is ApplicationCommandOpenPlugin o && o.Name == "depth-panel");
+        lock (TestApplication.Commands)
+            Assert.Contains(TestApplication.Commands, c => c is ApplicationCommandOpenPlugin o && o.Name == "depth-panel");
         Assert.Equal(opened + 1, TestApplication.Opened.Count(p => p is DepthPlugin));
     }
 }
