@@ -39,15 +39,15 @@ public class DomSurfacePanelTests
 
         var time = DateTime.UtcNow.AddHours(1);
         vendor.SendBook("DSP1", [(99.5, 3), (99, 7)], [(100.5, 4), (101, 9)]);
-        Thread.Sleep(300); // the book is taken in on the panel's timer
-        for (int i = 0; i < 100 && history.Count == 0; i++)
+        // the book is taken in on the panel's timer: quotes before it make snapshots of an empty book
+        for (int i = 0; i < 100 && (history.Count == 0 || ((DomSurfaceHistoryItem)history[0, SeekOriginHistory.End]).Bids?.Any() != true); i++)
         {
             vendor.SendQuote("DSP1", 99.5, 100.5, time.AddSeconds(i));
             Thread.Sleep(50);
         }
 
         Assert.NotEqual(0, history.Count);
-        Assert.Equal([(99.5, 3.0), (99.0, 7.0)], ((DomSurfaceHistoryItem)history[0, SeekOriginHistory.Begin]).Bids.Select(b => (b.Price, b.Size)));
+        Assert.Equal([(99.5, 3.0), (99.0, 7.0)], ((DomSurfaceHistoryItem)history[0, SeekOriginHistory.End]).Bids.Select(b => (b.Price, b.Size)));
     });
 
     // Closing a DOM surface panel keeps its chart settings for its symbol (the per-symbol cache was never made, so closing
