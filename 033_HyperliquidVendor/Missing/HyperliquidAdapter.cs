@@ -369,7 +369,26 @@ internal class HyperliquidAdapter
                     foreach (var p in Processors<HyperliquidDomHandler>())
                         p.Handler(sub.Symbol.AssetId, book);
                 break;
+            default:
+                OnChannelMessage((string)message["channel"], message["data"]);
+                break;
         }
+    }
+
+    /// <summary>
+    /// A message of another channel (the trading client's user streams).
+    /// </summary>
+    protected virtual void OnChannelMessage(string channel, JToken data)
+    {
+    }
+
+    /// <summary>
+    /// Subscribes a stream of the wallet (keyed by the user instead of a coin).
+    /// </summary>
+    protected void SubscribeUser(string channel, string user)
+    {
+        if (IsConnected)
+            socket.Send(JsonConvert.SerializeObject(new { method = "subscribe", subscription = new HyperliquidUserSubscriptionRequest(channel, user) }));
     }
 
     #endregion

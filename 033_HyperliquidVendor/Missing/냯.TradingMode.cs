@@ -1,9 +1,13 @@
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using HyperliquidVendor;
+using HyperliquidVendor.Accounts.Responses;
 using HyperliquidVendor.Internal;
+using HyperliquidVendor.Models;
+using HyperliquidVendor.WS.Requests;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
@@ -11,12 +15,19 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace 냯
 {
 	/// <summary>
-	/// Trading-mode client: the info-mode client plus the wallet's account (clearinghouseState), its open orders
-	/// (frontendOpenOrders) and signed actions (order, cancel) posted to {rest}exchange.
+	/// Trading-mode client: the info-mode client plus the wallet's account (clearinghouseState), spot balances
+	/// (spotClearinghouseState), open orders (frontendOpenOrders), fills of a period, signed actions (order, cancel) posted
+	/// to {rest}exchange, and the wallet's streams: order status updates (orderUpdates) and new fills (userFills).
 	/// </summary>
 	internal class 냯냭 : 낣.낣낹
 	{
 		private long lastNonce;
+		private readonly ConcurrentDictionary<long, HyperliquidOpenOrder> orders = new();
+
+		/// <summary>An open order changed; an order whose status is not "open" has left.</summary>
+		public event Action<HyperliquidOpenOrder> OrderUpdated;
+
+		public event Action<HyperliquidUserFill> Filled;
 
 		public string User => Settings.User;
 
@@ -33,16 +44,59 @@ namespace 냯
 		/// </summary>
 		public override bool Connect(IProgress<string> progress, CancellationToken ct, out string errorMessage)
 		{
-			if (!base.Connect(progress, ct, out errorMessage))
+			if (!base.Connect(progress, ct, out errorMessage) || GetAccountState(ct, out errorMessage) == null)
 				return false;
-			return GetAccountState(ct, out errorMessage) != null;
+			SubscribeUser("orderUpdates", User);
+			SubscribeUser("userFills", User);
+			return true;
+		}
+
+		/// <summary>
+		/// Status updates change the open orders kept here (those read at connect keep their order type and time in
+		/// force); the fills snapshot sent on subscribing is history, not new fills.
+		/// </summary>
+		protected override void OnChannelMessage(string channel, JToken data)
+		{
+			switch (channel)
+			{
+				case "orderUpdates":
+					foreach (var update in data.ToObject<낣.낣냢[]>())
+					{
+						var order = orders.GetOrAdd(update.OrderInfo.Id, _ => new HyperliquidOpenOrder(update));
+						order.Update(update);
+						if (order.Status != "open")
+							orders.TryRemove(order.Oid, out _);
+						OrderUpdated?.Invoke(order);
+					}
+					break;
+				case "userFills":
+					var fills = data.ToObject<HyperliquidUserFills>();
+					if (fills.IsSnapshot != true)
+						foreach (var fill in fills.Trades ?? Array.Empty<HyperliquidUserFill>())
+							Filled?.Invoke(fill);
+					break;
+			}
 		}
 
 		public HyperliquidClearinghouseState GetAccountState(CancellationToken ct, out string error)
 			=> PostInfo(new { type = "clearinghouseState", user = User }, ct, out error)?.ToObject<HyperliquidClearinghouseState>();
 
 		public HyperliquidOpenOrder[] GetOpenOrders(CancellationToken ct, out string error)
-			=> PostInfo(new { type = "frontendOpenOrders", user = User }, ct, out error)?.ToObject<HyperliquidOpenOrder[]>() ?? Array.Empty<HyperliquidOpenOrder>();
+		{
+			var open = PostInfo(new { type = "frontendOpenOrders", user = User }, ct, out error)?.ToObject<HyperliquidOpenOrder[]>() ?? Array.Empty<HyperliquidOpenOrder>();
+			foreach (var order in open)
+				orders[order.Oid] = order;
+			return open;
+		}
+
+		public HyperliquidPosition[] GetSpotBalances(CancellationToken ct, out string error)
+			=> PostInfo(new { type = "spotClearinghouseState", user = User }, ct, out error)?.ToObject<HyperliquidSpotAccountResponse>()?.Balances ?? Array.Empty<HyperliquidPosition>();
+
+		public HyperliquidUserFill[] GetFills(DateTime from, DateTime to, CancellationToken ct, out string error)
+		{
+			long Ms(DateTime t) => new DateTimeOffset(DateTime.SpecifyKind(t, DateTimeKind.Utc)).ToUnixTimeMilliseconds();
+			return PostInfo(new HyperliquidWS_SymbolTimeStartEndSymbolName(User, Ms(from), Ms(to)), ct, out error)?.ToObject<HyperliquidUserFill[]>() ?? Array.Empty<HyperliquidUserFill>();
+		}
 
 		/// <summary>
 		/// One limit order: asset index, side, price and size as exchange decimal strings, reduce-only flag and time in force.
@@ -113,6 +167,8 @@ namespace 냯
 		public 냯너(냯냭 client) : base(client)
 		{
 			this.client = client;
+			client.OrderUpdated += order => PushMessage(order.Status == "open" ? ToMessage(order) : new MessageCloseOrder { OrderId = order.Oid.ToString() });
+			client.Filled += fill => PushMessage(ToTrade(fill));
 		}
 
 		public override IList<MessageAccount> GetAccounts(CancellationToken token)
@@ -125,7 +181,7 @@ namespace 냯
 			}
 			return new List<MessageAccount>
 			{
-				new MessageAccount
+				new MessageCryptoAccount
 				{
 					AccountId = client.User,
 					AccountName = client.User,
@@ -153,13 +209,53 @@ namespace 냯
 				.ToList();
 		}
 
+		/// <summary>
+		/// The wallet's spot balances: the part held in orders is reserved.
+		/// </summary>
+		public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
+			=> client.GetSpotBalances(token, out _).Select(b => new MessageCryptoAssetBalances
+			{
+				AccountId = client.User,
+				AssetId = b.SymbolName,
+				TotalBalance = b.Total,
+				ReservedBalance = b.Hold,
+				AvailableBalance = b.Total - b.Hold
+			}).ToList();
+
+		public override TradesHistoryMetadata GetTradesMetadata() => new() { AllowLocalStorage = true };
+
+		public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
+		{
+			var fills = client.GetFills(parameters.From, parameters.To, parameters.CancellationToken, out var error);
+			if (error != null)
+				PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
+			return fills.Select(ToTrade).ToList();
+		}
+
+		/// <summary>
+		/// A fill: the fee is paid in its fee token, the closed PnL (of a fill closing a position) is in the quote asset.
+		/// </summary>
+		private MessageTrade ToTrade(HyperliquidUserFill fill) => new(SymbolId(fill.SymbolName))
+		{
+			TradeId = fill.Id.ToString(),
+			OrderId = fill.OrderId.ToString(),
+			AccountId = client.User,
+			Side = fill.Side == "B" ? Side.Buy : Side.Sell,
+			Price = fill.Price,
+			Quantity = fill.Size,
+			DateTime = fill.Time,
+			Fee = new PnLItem { AssetID = fill.FeeToken, Value = -fill.Fee },
+			GrossPnl = fill.ClosedPnl is double pnl ? new PnLItem { AssetID = 낣.HyperliquidConstants.QuoteAsset, Value = pnl } : null
+		};
+
+		private string SymbolId(string name) => client.SymbolProvider.TryGetSymbolFromName(name, out var symbol) ? symbol.Id : name;
+
 		public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
 			=> client.GetOpenOrders(token, out _).Select(ToMessage).ToList();
 
 		private MessageOpenOrder ToMessage(HyperliquidOpenOrder order)
 		{
-			var symbolId = client.SymbolProvider.TryGetSymbolFromName(order.SymbolName, out var symbol) ? symbol.Id : order.SymbolName;
-			return new MessageOpenOrder(symbolId)
+			return new MessageOpenOrder(SymbolId(order.SymbolName))
 			{
 				OrderId = order.Oid.ToString(),
 				AccountId = client.User,

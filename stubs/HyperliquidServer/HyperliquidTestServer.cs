@@ -1,11 +1,14 @@
 // Stands in for: the Hyperliquid DEX API (POST /info, POST /exchange and the WebSocket at /ws), for the 033 vendor's
 // tests; built on stubs/ExchangeServers' LocalServer (127.0.0.1, free port).
 // /info answers metaAndAssetCtxs and spotMetaAndAssetCtxs (the coins and pairs added to it), candleSnapshot (the
-// candles added, by coin, interval and time range), clearinghouseState (the wallet's account value and positions) and
-// frontendOpenOrders (the orders resting here). /exchange takes signed actions ("order" with limit orders, "cancel"):
-// the signer is recovered from the EIP-712 Agent signature over the Keccak hash of the MessagePack-packed action, the
-// nonce and a zero vault byte, and must be the wallet; orders rest here until cancelled. The stream answers ping and
-// subscribe/unsubscribe (trades, l2Book per coin) and pushes what the tests publish to the subscribed sessions.
+// candles added, by coin, interval and time range), clearinghouseState (the wallet's account value and positions),
+// spotClearinghouseState (its spot balances), frontendOpenOrders (the orders resting here) and the wallet's fills of a
+// time range, asked for under the part's hidden request type (the marker "{낒낢}" with user, startTime and endTime).
+// /exchange takes signed actions ("order" with limit orders, "cancel"): the signer is recovered from the EIP-712 Agent
+// signature over the Keccak hash of the MessagePack-packed action, the nonce and a zero vault byte, and must be the
+// wallet; orders rest here until cancelled or filled (Fill). The stream answers ping and subscribe/unsubscribe (trades,
+// l2Book per coin; orderUpdates, userFills per user: the latter first sends the fills so far as a snapshot), pushes what
+// the tests publish to the subscribed sessions, and the wallet's order status changes and new fills.
 using System.Globalization;
 using System.Text;
 using System.Text.Json.Nodes;
@@ -26,6 +29,8 @@ public class HyperliquidTestServer : LocalServer
     private readonly List<(string Coin, string Interval, long Time, double O, double H, double L, double C, double V)> candles = new();
     private readonly Dictionary<long, JsonObject> orders = new();
     private readonly List<(string Coin, double Size, double EntryPrice)> positions = new();
+    private readonly List<(string Coin, int Token, double Total, double Hold)> spotBalances = new();
+    private readonly List<JsonObject> fills = new();
     private long nextOrderId = 5000;
 
     public HyperliquidTestServer(string wallet, double accountValue, bool mainnet = true)
@@ -54,6 +59,59 @@ public class HyperliquidTestServer : LocalServer
             candles.Add((coin, interval, new DateTimeOffset(time).ToUnixTimeMilliseconds(), o, h, l, c, v));
     }
     public void AddPosition(string coin, double size, double entryPrice) { lock (locker) positions.Add((coin, size, entryPrice)); }
+    public void AddSpotBalance(string coin, int token, double total, double hold) { lock (locker) spotBalances.Add((coin, token, total, hold)); }
+
+    /// <summary>A limit order resting here (as one placed before the vendor connected); returns its id.</summary>
+    public long AddOrder(string coin, bool isBuy, double price, double size)
+    {
+        lock (locker)
+        {
+            var oid = nextOrderId++;
+            orders[oid] = new JsonObject
+            {
+                ["coin"] = coin, ["side"] = isBuy ? "B" : "A", ["limitPx"] = N(price), ["sz"] = N(size), ["origSz"] = N(size), ["oid"] = oid,
+                ["timestamp"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["orderType"] = "Limit", ["tif"] = "Gtc", ["reduceOnly"] = false, ["isTrigger"] = false, ["triggerPx"] = "0.0"
+            };
+            return oid;
+        }
+    }
+
+    /// <summary>
+    /// Fills a resting order at its limit price, in part or whole (a taker fee of 0.035%): the fill is recorded and
+    /// pushed, with the order's new status (open with the rest, or filled: it leaves).
+    /// </summary>
+    public void Fill(long oid, double size, DateTime time)
+    {
+        lock (locker)
+        {
+            var order = orders[oid];
+            double price = double.Parse((string)order["limitPx"], CultureInfo.InvariantCulture), left = double.Parse((string)order["sz"], CultureInfo.InvariantCulture) - size;
+            long ms = new DateTimeOffset(time).ToUnixTimeMilliseconds();
+            var fill = new JsonObject
+            {
+                ["coin"] = (string)order["coin"], ["px"] = N(price), ["sz"] = N(size), ["side"] = (string)order["side"], ["time"] = ms, ["startPosition"] = "0.0",
+                ["dir"] = (string)order["side"] == "B" ? "Open Long" : "Open Short", ["closedPnl"] = "0.0", ["hash"] = "0x0", ["oid"] = oid, ["crossed"] = false,
+                ["fee"] = N(Math.Round(price * size * 0.00035, 6)), ["tid"] = 900000 + fills.Count, ["feeToken"] = "USDC"
+            };
+            fills.Add(fill);
+            order["sz"] = N(Math.Round(left, 8));
+            if (left <= 0)
+                orders.Remove(oid);
+            PushOrder(order, left <= 0 ? "filled" : "open", ms);
+            Publish("userFills", Wallet, new JsonObject { ["user"] = Wallet, ["fills"] = new JsonArray(fill.DeepClone()) });
+        }
+    }
+
+    private void PushOrder(JsonObject order, string status, long time)
+        => Publish("orderUpdates", Wallet, new JsonArray(new JsonObject
+        {
+            ["order"] = new JsonObject
+            {
+                ["coin"] = order["coin"]?.DeepClone(), ["side"] = order["side"]?.DeepClone(), ["limitPx"] = order["limitPx"]?.DeepClone(), ["sz"] = order["sz"]?.DeepClone(),
+                ["oid"] = order["oid"]?.DeepClone(), ["timestamp"] = order["timestamp"]?.DeepClone(), ["origSz"] = order["origSz"]?.DeepClone()
+            },
+            ["status"] = status, ["statusTimestamp"] = time
+        }));
 
     private static string N(double v) => v.ToString(CultureInfo.InvariantCulture);
 
@@ -115,6 +173,18 @@ public class HyperliquidTestServer : LocalServer
                     }).ToArray()),
                     ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
                 });
+            case "spotClearinghouseState":
+                if (!string.Equals((string)body["user"], Wallet, StringComparison.OrdinalIgnoreCase))
+                    return new(422, "Failed to deserialize the JSON body into the target type");
+                return Json(new JsonObject
+                {
+                    ["balances"] = new JsonArray(spotBalances.Select(b => (JsonNode)new JsonObject { ["coin"] = b.Coin, ["token"] = b.Token, ["hold"] = N(b.Hold), ["total"] = N(b.Total), ["entryNtl"] = "0.0" }).ToArray())
+                });
+            case "{낒낢}":
+                if (!string.Equals((string)body["user"], Wallet, StringComparison.OrdinalIgnoreCase))
+                    return new(422, "Failed to deserialize the JSON body into the target type");
+                long from = (long?)body["startTime"] ?? 0, to = (long?)body["endTime"] ?? long.MaxValue;
+                return Json(new JsonArray(fills.Where(f => (long)f["time"] >= from && (long)f["time"] <= to).Select(f => f.DeepClone()).ToArray()));
             case "frontendOpenOrders":
                 return Json(new JsonArray(orders.Values.Select(o => o.DeepClone()).ToArray()));
             default:
@@ -162,13 +232,17 @@ public class HyperliquidTestServer : LocalServer
                         ["oid"] = oid, ["timestamp"] = nonce, ["orderType"] = "Limit", ["tif"] = tif, ["reduceOnly"] = (bool)order["r"], ["isTrigger"] = false, ["triggerPx"] = "0.0"
                     };
                     statuses.Add(new JsonObject { ["resting"] = new JsonObject { ["oid"] = oid } });
+                    PushOrder(orders[oid], "open", nonce);
                 }
                 return Ok("order", statuses);
             case "cancel":
                 foreach (var cancel in action["cancels"]?.AsArray() ?? new JsonArray())
                 {
-                    if (orders.Remove((long)cancel["o"]))
+                    if (orders.Remove((long)cancel["o"], out var cancelled))
+                    {
                         statuses.Add("success");
+                        PushOrder(cancelled, "canceled", nonce);
+                    }
                     else
                         statuses.Add(new JsonObject { ["error"] = "Order was never placed, already canceled, or filled." });
                 }
@@ -261,13 +335,16 @@ public class HyperliquidTestServer : LocalServer
             case "subscribe":
             case "unsubscribe":
                 var sub = message["subscription"];
-                var key = (string)sub?["type"] + ":" + (string)sub?["coin"];
+                var key = (string)sub?["type"] + ":" + ((string)sub?["coin"] ?? ((string)sub?["user"])?.ToLowerInvariant());
                 lock (subscriptions)
                 {
                     if ((string)message["method"] == "subscribe") subscriptions.Add(key);
                     else subscriptions.Remove(key);
                 }
                 session.Send(new JsonObject { ["channel"] = "subscriptionResponse", ["data"] = new JsonObject { ["method"] = (string)message["method"], ["subscription"] = sub?.DeepClone() } }.ToJsonString());
+                if ((string)message["method"] == "subscribe" && (string)sub?["type"] == "userFills")
+                    lock (locker)
+                        session.Send(new JsonObject { ["channel"] = "userFills", ["data"] = new JsonObject { ["isSnapshot"] = true, ["user"] = (string)sub["user"], ["fills"] = new JsonArray(fills.Select(f => f.DeepClone()).ToArray()) } }.ToJsonString());
                 break;
         }
     }
@@ -275,9 +352,12 @@ public class HyperliquidTestServer : LocalServer
     public bool IsSubscribed(string type, string coin)
         => Sessions.Any(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && ((HashSet<string>)v).Contains(type + ":" + coin));
 
+    /// <summary>To the sessions subscribed to the stream of a coin, or of a user (wallet).</summary>
     private void Publish(string type, string coin, JsonNode data)
     {
         var text = new JsonObject { ["channel"] = type, ["data"] = data }.ToJsonString();
+        if (coin.StartsWith("0x"))
+            coin = coin.ToLowerInvariant();
         foreach (var session in Sessions.Where(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && ((HashSet<string>)v).Contains(type + ":" + coin)))
             session.Send(text);
     }

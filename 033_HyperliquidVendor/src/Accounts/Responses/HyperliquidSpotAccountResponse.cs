@@ -10,7 +10,7 @@ internal class HyperliquidSpotAccountResponse
     #region Properties
 
     [JsonProperty(PropertyName = "balances")]
-    public HyperliquidSpotBalance[] Balances { get; set; }
+    public Internal.HyperliquidPosition[] Balances { get; set; }
 
     #endregion
 }
