@@ -83,6 +83,9 @@ public sealed class BehindGuardHyperliquidVendor : Vendor
     public override PingResult Ping() => vendor.Ping();
     public override IList<MessageRule> GetRules(CancellationToken token) => vendor.GetRules(token);
     public override IList<MessageAccount> GetAccounts(CancellationToken token) => vendor.GetAccounts(token);
+    public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => vendor.GetCryptoAssetBalances(token);
+    public override TradesHistoryMetadata GetTradesMetadata() => vendor.GetTradesMetadata();
+    public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => vendor.GetTrades(parameters);
     public override IList<MessageSymbol> GetSymbols(CancellationToken token) => vendor.GetSymbols(token);
     public override MessageSymbolTypes GetSymbolTypes(CancellationToken token) => vendor.GetSymbolTypes(token);
     public override IList<MessageAsset> GetAssets(CancellationToken token) => vendor.GetAssets(token);

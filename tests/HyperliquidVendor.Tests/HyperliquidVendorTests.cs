@@ -1,3 +1,4 @@
+using HyperliquidServer;
 using TradingPlatform.BusinessLayer;
 
 namespace HyperliquidVendor.Tests;
@@ -126,6 +127,112 @@ public sealed class HyperliquidVendorTests
         }
         finally
         {
+            connection.Disconnect();
+        }
+    }
+
+    private Connection ConnectTrading(HyperliquidTestServer server = null)
+    {
+        server ??= fixture.Server;
+        var connection = BehindGuardHyperliquidVendor.CreateConnection(server.RestUrl, server.StreamUrl, HyperliquidFixture.Wallet, HyperliquidFixture.SecretKey);
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        HyperliquidFixture.WaitFor(() => server.IsSubscribed("orderUpdates", HyperliquidFixture.Wallet.ToLowerInvariant()) && server.IsSubscribed("userFills", HyperliquidFixture.Wallet.ToLowerInvariant()), "the wallet's streams");
+        return connection;
+    }
+
+    [Fact]
+    public void TradingMode_PendingOrderAtConnect_FollowsTheExchangesStatusUpdates()
+    {
+        // Job: the wallet's open orders at connect, then its order status stream (a part fill, then the fill that ends it).
+        var oid = fixture.Server.AddOrder("ETH", true, 1900, 2);
+        var connection = ConnectTrading();
+        try
+        {
+            var order = Core.Instance.GetOrderById(oid.ToString(), connection.Id);
+            Assert.Equal((1900d, 2d, TimeInForce.GTC), (order.Price, order.TotalQuantity, order.TimeInForce));
+
+            fixture.Server.Fill(oid, 0.5, DateTime.UtcNow);
+            HyperliquidFixture.WaitFor(() => Core.Instance.GetOrderById(oid.ToString(), connection.Id)?.FilledQuantity == 0.5, "the part fill");
+            fixture.Server.Fill(oid, 1.5, DateTime.UtcNow);
+            HyperliquidFixture.WaitFor(() => Core.Instance.GetOrderById(oid.ToString(), connection.Id) == null, "the filled order to leave");
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void TradingMode_FillsArriveLiveAndInTheTradeHistory_TheSubscribeSnapshotIsNotNew()
+    {
+        // Job: the wallet's fills (userFills stream and the fills of a period); fault caught: the snapshot of past fills
+        // sent on subscribing raised as new trades.
+        var day = new DateTime(2025, 3, 5, 12, 0, 0, DateTimeKind.Utc);
+        var past = fixture.Server.AddOrder("BTC", false, 85000, 0.03);
+        fixture.Server.Fill(past, 0.03, day);
+        var added = new List<Trade>();
+        Action<Trade> onTrade = t => { lock (added) added.Add(t); };
+        Core.Instance.TradeAdded += onTrade;
+        var connection = ConnectTrading();
+        try
+        {
+            var live = fixture.Server.AddOrder("BTC", true, 84000, 0.02);
+            fixture.Server.Fill(live, 0.02, day.AddHours(1));
+            HyperliquidFixture.WaitFor(() => { lock (added) return added.Any(t => t.ConnectionId == connection.Id); }, "the live fill");
+            lock (added)
+                Assert.Equal(new[] { live.ToString() }, added.Where(t => t.ConnectionId == connection.Id).Select(t => t.OrderId).ToArray());
+
+            var history = Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = day.AddMinutes(-1), To = day.AddHours(2) }, connection.Id).OrderBy(t => t.DateTime).ToArray();
+            Assert.Equal(new[] { past.ToString(), live.ToString() }, history.Select(t => t.OrderId).ToArray());
+            var sold = history[0];
+            Assert.Equal(("BTC", Side.Sell, 85000d, 0.03, day), (sold.Symbol.Id, sold.Side, sold.Price, sold.Quantity, sold.DateTime));
+            Assert.Equal(("USDC", -0.8925), (sold.Fee.AssetID, sold.Fee.Value));
+        }
+        finally
+        {
+            Core.Instance.TradeAdded -= onTrade;
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void TradingMode_ListsTheWalletsSpotBalances()
+    {
+        // Job: the spot balances of the wallet (the part held by orders reserved) on its crypto account.
+        fixture.Server.AddSpotBalance("PURR", 1, 100, 40);
+        var connection = ConnectTrading();
+        try
+        {
+            var account = Assert.IsType<CryptoAccount>(connection.BusinessObjects.Accounts.Single());
+            var purr = account.Balances.Single(b => b.AssetId == "PURR");
+            Assert.Equal((100d, 60d, 40d), (purr.TotalBalance, purr.AvailableBalance, purr.ReservedBalance));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void TradingMode_TradeHistoryTheExchangeDoesNotAnswer_IsRefusedWithItsError()
+    {
+        // Error path: the fills request fails (the exchange is gone): no trades, and the error reaches the platform.
+        var server = new HyperliquidTestServer(HyperliquidFixture.Wallet, 10);
+        var connection = ConnectTrading(server);
+        var tickets = new List<DealTicket>();
+        Action<DealTicket> onTicket = t => { lock (tickets) tickets.Add(t); };
+        Core.Instance.DealTicketReceived += onTicket;
+        try
+        {
+            server.Dispose();
+            var trades = Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddDays(-1), To = DateTime.UtcNow }, connection.Id);
+            Assert.Empty(trades);
+            HyperliquidFixture.WaitFor(() => { lock (tickets) return tickets.Any(t => t.ConnectionId == connection.Id); }, "the refusal");
+        }
+        finally
+        {
+            Core.Instance.DealTicketReceived -= onTicket;
             connection.Disconnect();
         }
     }
