@@ -92,6 +92,8 @@ namespace ElraZo.RestApi.Models.Account.Orders
         [JsonPropertyName("stop_price")] public double StopPrice { get; set; }
         [JsonPropertyName("avg_fill_price")] public double AvgFillPrice { get; set; }
         [JsonPropertyName("exec_quantity")] public double ExecQuantity { get; set; }
+        [JsonPropertyName("last_fill_price")] public double LastFillPrice { get; set; }
+        [JsonPropertyName("last_fill_quantity")] public double LastFillQuantity { get; set; }
         [JsonPropertyName("remaining_quantity")] public double RemainingQuantity { get; set; }
         [JsonPropertyName("create_date")] public DateTime CreateDate { get; set; }
         [JsonPropertyName("transaction_date")] public DateTime TransactionDate { get; set; }
@@ -158,10 +160,12 @@ namespace ElraZo.RestApi.Models.Account.GainLoss
         [JsonPropertyName("close_date")] public DateTime CloseDate { get; set; }
         [JsonPropertyName("cost")] public double Cost { get; set; }
         [JsonPropertyName("gain_loss")] public double GainLoss { get; set; }
+        [JsonPropertyName("gain_loss_percent")] public double GainLossPercent { get; set; }
         [JsonPropertyName("open_date")] public DateTime OpenDate { get; set; }
         [JsonPropertyName("proceeds")] public double Proceeds { get; set; }
         [JsonPropertyName("quantity")] public double Quantity { get; set; }
         [JsonPropertyName("symbol")] public string Symbol { get; set; }
+        [JsonPropertyName("term")] public int Term { get; set; }
     }
 }
 

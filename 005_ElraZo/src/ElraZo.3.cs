@@ -6,6 +6,7 @@ namespace ElraZo;
 
 public sealed partial class ElraZo : Vendor
 {
+#if ELRAZO_ORDER_HISTORY_MODEL // 005: built on another generation's order history model; see the csproj
     /// <summary>
     /// Collects filled orders for every known account into one list. All orders are fetched per
     /// account and filtered here, with one request per account. Cancellation is checked before each
@@ -49,6 +50,7 @@ public sealed partial class ElraZo : Vendor
         
         return lst;
     }
+#endif
 
     /// <summary>
     /// Describes the reports offered to the terminal. The three account reports are always listed.

@@ -5,7 +5,8 @@
 // subscribed to the symbol and that event type.
 // Requests carry "Authorization: Bearer <token>"; another token is answered 401 with a JSON fault. The server keeps
 // securities, option contracts, trades (from which quotes, time and sales, and bars are computed), accounts with cash,
-// orders and positions, and account history. A market order fills at the symbol's last trade price; a limit order
+// orders and positions, account history and closed positions (gain/loss), and companies' calendar events (fundamentals);
+// the market calendar has weekdays open. A market order fills at the symbol's last trade price; a limit order
 // fills at once where it crosses the last price, else stays open until cancelled. Lists of one are sent as bare
 // objects and empty sections as "null", as the brokerage does. Times of time-and-sales requests are exchange time
 // (America/New_York); the replies' timestamps are Unix milliseconds.
@@ -28,6 +29,7 @@ public sealed class ElraZoTestServer : LocalServer
         public readonly Dictionary<string, (int Id, double Quantity, double CostBasis, DateTime Acquired)> Positions = new();
         public readonly List<JsonObject> Orders = new();
         public readonly List<JsonObject> History = new();
+        public readonly List<JsonObject> ClosedPositions = new();
     }
 
     private static readonly TimeZoneInfo Exchange = TimeZoneInfo.FindSystemTimeZoneById("America/New_York");
@@ -39,6 +41,7 @@ public sealed class ElraZoTestServer : LocalServer
     private readonly Dictionary<string, List<TradeTick>> trades = new();
     private readonly Dictionary<string, (double Bid, double BidSize, double Ask, double AskSize, DateTime Time)> quotes = new();
     private readonly Dictionary<string, AccountState> accounts = new();
+    private readonly Dictionary<string, List<JsonObject>> corporateEvents = new();
     private int nextOrderId = 1000;
     private int nextPositionId = 1;
     private int nextSession = 1;
@@ -165,6 +168,22 @@ public sealed class ElraZoTestServer : LocalServer
     {
         lock (sync)
             accounts[number] = new AccountState { Number = number, Cash = cash };
+    }
+
+    /// <summary>A corporate calendar event of the symbol's company (the fundamentals calendars reply).</summary>
+    public void AddCorporateEvent(string symbol, string companyId, DateTime begin, int eventType, string name, int fiscalYear, string status)
+    {
+        lock (sync)
+        {
+            if (!corporateEvents.TryGetValue(symbol, out var list))
+                corporateEvents[symbol] = list = new List<JsonObject>();
+            list.Add(new JsonObject
+            {
+                ["company_id"] = companyId, ["begin_date_time"] = begin.ToString("yyyy-MM-dd"), ["end_date_time"] = begin.ToString("yyyy-MM-dd"),
+                ["event_type"] = eventType, ["estimated_date_for_next_event"] = begin.AddYears(1).ToString("yyyy-MM-dd"), ["_event"] = name,
+                ["event_fiscal_year"] = fiscalYear, ["event_status"] = status, ["time_zone"] = "America/New_York"
+            });
+        }
     }
 
     public double Cash(string account)
@@ -300,6 +319,12 @@ public sealed class ElraZoTestServer : LocalServer
                         return CancelOrder(Account(id), orderId);
                     case ("GET", ["v1", "accounts", var id, "history"]):
                         return History(Account(id), q);
+                    case ("GET", ["v1", "accounts", var id, "gainloss"]):
+                        return Page(Account(id).ClosedPositions, "close_date", q, "gainloss", "closed_position");
+                    case ("GET", ["v1", "markets", "calendar"]):
+                        return Calendar(q);
+                    case ("GET", ["beta", "markets", "fundamentals", "calendars"]):
+                        return CorporateCalendars(q);
                     case ("GET", ["v1", "markets", "lookup"]):
                         return Lookup(q);
                     case ("GET", ["v1", "markets", "quotes"]):
@@ -437,6 +462,19 @@ public sealed class ElraZoTestServer : LocalServer
         account.Cash -= signedQuantity * price;
 
         account.Positions.TryGetValue(symbol, out var position);
+        if (position.Id != 0 && Math.Sign(position.Quantity) == -Math.Sign(signedQuantity))
+        {
+            // the part of the position this fill closes: its share of the cost basis against the fill's value
+            var closed = Math.Min(Math.Abs(signedQuantity), Math.Abs(position.Quantity));
+            var basis = Math.Abs(position.CostBasis) * closed / Math.Abs(position.Quantity);
+            var (cost, proceeds) = position.Quantity > 0 ? (basis, closed * price) : (closed * price, basis);
+            account.ClosedPositions.Add(new JsonObject
+            {
+                ["close_date"] = DateTime.UtcNow.ToString("o"), ["cost"] = cost, ["gain_loss"] = proceeds - cost,
+                ["gain_loss_percent"] = cost == 0 ? 0 : Math.Round((proceeds - cost) / cost * 100, 2), ["open_date"] = position.Acquired.ToString("o"),
+                ["proceeds"] = proceeds, ["quantity"] = closed, ["symbol"] = symbol, ["term"] = (DateTime.UtcNow - position.Acquired).Days
+            });
+        }
         var quantity = position.Quantity + signedQuantity;
         if (quantity == 0)
             account.Positions.Remove(symbol);
@@ -492,17 +530,54 @@ public sealed class ElraZoTestServer : LocalServer
         IEnumerable<JsonObject> events = account.History;
         if (q.TryGetValue("type", out var type))
             events = events.Where(e => (string)e["type"] == type);
+        return Page(events, "date", q, "history", "event");
+    }
+
+    /// <summary>One page (limit, page) of the items dated within start and end, under the root and item names.</summary>
+    private HttpResponseData Page(IEnumerable<JsonObject> items, string dateField, IReadOnlyDictionary<string, string> q, string root, string item)
+    {
+        DateTime Date(JsonObject e) => DateTime.Parse((string)e[dateField]!, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal).Date;
         if (q.TryGetValue("start", out var start))
-            events = events.Where(e => DateTime.Parse((string)e["date"]!, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal).Date >= DateTime.Parse(start, CultureInfo.InvariantCulture).Date);
+            items = items.Where(e => Date(e) >= DateTime.Parse(start, CultureInfo.InvariantCulture).Date);
         if (q.TryGetValue("end", out var end))
-            events = events.Where(e => DateTime.Parse((string)e["date"]!, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal).Date <= DateTime.Parse(end, CultureInfo.InvariantCulture).Date);
+            items = items.Where(e => Date(e) <= DateTime.Parse(end, CultureInfo.InvariantCulture).Date);
         var limit = q.TryGetValue("limit", out var l) ? int.Parse(l, CultureInfo.InvariantCulture) : 25;
         var page = q.TryGetValue("page", out var pg) ? int.Parse(pg, CultureInfo.InvariantCulture) : 1;
-        var slice = events.Skip((page - 1) * limit).Take(limit).ToList();
+        var slice = items.Skip((page - 1) * limit).Take(limit).ToList();
         return Ok(new JsonObject
         {
-            ["history"] = slice.Count == 0 ? "null" : new JsonObject { ["event"] = List(slice.Select(e => e.DeepClone())) }
+            [root] = slice.Count == 0 ? "null" : new JsonObject { [item] = List(slice.Select(e => e.DeepClone())) }
         });
+    }
+
+    /// <summary>The month's days: weekdays open, weekends closed.</summary>
+    private HttpResponseData Calendar(IReadOnlyDictionary<string, string> q)
+    {
+        var first = new DateTime(int.Parse(q["year"], CultureInfo.InvariantCulture), int.Parse(q["month"], CultureInfo.InvariantCulture), 1);
+        var days = Enumerable.Range(0, DateTime.DaysInMonth(first.Year, first.Month)).Select(i => first.AddDays(i)).Select(d =>
+        {
+            var open = d.DayOfWeek is not (DayOfWeek.Saturday or DayOfWeek.Sunday);
+            return (JsonNode)new JsonObject
+            {
+                ["date"] = d.ToString("yyyy-MM-dd"), ["status"] = open ? "open" : "closed", ["description"] = open ? "Market is open" : "Market is closed"
+            };
+        });
+        return Ok(new JsonObject { ["calendar"] = new JsonObject { ["month"] = first.Month, ["year"] = first.Year, ["days"] = new JsonObject { ["day"] = List(days) } } });
+    }
+
+    /// <summary>The fundamentals reply: per symbol asked, its company's calendar events.</summary>
+    private HttpResponseData CorporateCalendars(IReadOnlyDictionary<string, string> q)
+    {
+        var reply = new JsonArray();
+        foreach (var symbol in q["symbols"].Split(','))
+            reply.Add(new JsonObject
+            {
+                ["request"] = symbol, ["type"] = "Symbol",
+                ["results"] = new JsonArray(corporateEvents.TryGetValue(symbol, out var events)
+                    ? new JsonNode[] { new JsonObject { ["type"] = "Company", ["id"] = (string)events[0]["company_id"], ["tables"] = new JsonObject { ["corporate_calendars"] = new JsonArray(events.Select(e => e.DeepClone()).ToArray()) } } }
+                    : Array.Empty<JsonNode>())
+            });
+        return new HttpResponseData(200, reply.ToJsonString());
     }
 
     private HttpResponseData Lookup(IReadOnlyDictionary<string, string> q)

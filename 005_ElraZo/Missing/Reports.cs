@@ -1,0 +1,174 @@
+// What the reports of ElraZo.3.cs (GetReportsMetaData, GenerateReport and its account builders) use and nothing in the
+// repository defines: the report ids, the Resources names (the part's resource table is absent: setting, report and
+// column names are this build's own; the history event type asked for and kept is the brokerage's "trade"), the REST
+// names the account builders call, the rows their models give, and the 21 builders GenerateReport names that stand
+// nowhere. Those whose name and the part's REST calls tell the work are written: symbol look-up, book quote, option
+// expirations, chain and strikes, market calendar, time and sales (one-minute) and ticks over the connection's
+// intraday window, and the corporate calendar (fundamentals, rows as ElraZo.13's calendar closure builds them). The
+// others (production type, status, historical pricing/price, corporate fundamentals and events, the Ids and Changes
+// reports) call nothing the part has; they refuse with NotSupportedException.
+using ElraZo.RestApi.Models.Account.GainLoss;
+using ElraZo.RestApi.Models.Account.History;
+using TradingPlatform.BusinessLayer;
+using ClosedPosition = ElraZo.RestApi.Models.Account.GainLoss.ClosedPosition;
+using Order = ElraZo.RestApi.Models.Account.Orders.Order;
+
+namespace ElraZo
+{
+    internal enum ReportTypeId
+    {
+        ExecutionHistoryReport = 1, OrdersReport, GainLossHistory, TickHistory, TimeSalesHistory, LookUp, ProductionType,
+        BooksQuote, OptionsChain, OptionsStrikes, OptionsExpirations, Status, Calendar, HistoricalPricingReport,
+        CorporateCalendarReport, CorporateFundamentalsReport, CorporateEventsReport, CorporateCalendarIds,
+        CorporateCalendarChanges, CorporateFundamentalsId, CorporateFundamentalsChanges, CorporateEventsIds,
+        CorporateEventsChanges, HistoricalPriceReport
+    }
+
+    internal static class Resources
+    {
+        internal const string Account = "Account", StartDate = "Start date", EndDate = "End date", Symbol = "Symbol";
+        internal const string OrderExecutions = "Order executions", AccountOrders = "Account orders", GainLoss = "Gain/loss";
+        internal const string TickHistory = "Tick history", TimeSalesHistory = "Time and sales history", SymbolLookup = "Symbol look-up";
+        internal const string ProductionType = "Production type", BookQuote = "Book quote", OptionsChain = "Options chain";
+        internal const string OptionStrikes = "Option strikes", OptionsExpirations = "Options expirations", Status = "Status";
+        internal const string Calendar = "Calendar", HistoricalPricing = "Historical pricing", HistoricalPrice = "Historical price";
+        internal const string CorporateCalendar = "Corporate calendar", CorporateFundamentals = "Corporate fundamentals";
+        internal const string CorporateEvents = "Corporate events", CorporateCalendarIds = "Corporate calendar ids";
+        internal const string CorporateCalendarChanges = "Corporate calendar changes", CorporateFundamentalsId = "Corporate fundamentals id";
+        internal const string CorporateFundamentalsChanges = "Corporate fundamentals changes", CorporateEventsIds = "Corporate events ids";
+        internal const string CorporateEventsChanges = "Corporate events changes";
+        internal const string Amount = "Amount", Type = "Type", Price = "Price", Quantity = "Quantity", Parameters = "Parameters", Time = "Time";
+        internal const string Id = "Id", OrderType = "Order type", Side = "Side", OrderStatus = "Order status", Duration = "Duration";
+        internal const string AverageFillPrice = "Average fill price", ExecutedQuantity = "Executed quantity", LastFillPrice = "Last fill price";
+        internal const string LastFillQuantity = "Last fill quantity", RemainingQuantity = "Remaining quantity", CreateDate = "Create date";
+        internal const string TransactionDate = "Transaction date", Class = "Class", StopPrice = "Stop price", LocalStatus = "Local status";
+        internal const string Reason = "Reason", Iter = "Iter", CloseDate = "Close date", Cost = "Cost", Gain = "Gain", GainPercent = "Gain %";
+        internal const string OpenDate = "Open date", Proceeds = "Proceeds", Term = "Term";
+        internal const string Trade = Brokerage.Symbol.Constants.Trade, EventType = Brokerage.Symbol.Constants.Trade;
+    }
+
+    public sealed partial class ElraZo
+    {
+        /// <summary>The name ElraZo.3 gives the profile's account numbers.</summary>
+        private HashSet<string> _accountsIds => 냛냶;
+
+        /// <summary>A report of the request's symbol: no columns without one; else the columns and the rows read.</summary>
+        private static Report SymbolReport(ReportRequestParameters x, Func<Symbol, IEnumerable<object[]>> rows, params (string Name, ComparingType Type)[] columns)
+        {
+            var report = new Report();
+            var symbol = x.ReportType.Settings.GetValue<Symbol>(Resources.Symbol);
+            if (symbol == null) return report;
+            foreach (var (name, type) in columns)
+                report.AddColumn(name, type);
+            report.Rows.AddRange((rows(symbol) ?? []).Select(v => new ReportRow { Values = v }));
+            return report;
+        }
+
+        private Report GetLookUpReport(ReportRequestParameters x) => SymbolReport(x,
+            s => _httpClient.LookupSymbols(string.Empty, string.Empty, s.Name, x.CancellationToken)?.Securities?.Security?
+                .Select(z => new object[] { z.Symbol, z.Exchange, z.Type, z.Description }),
+            (Resources.Symbol, ComparingType.String), ("Exchange", ComparingType.String), (Resources.Type, ComparingType.String), ("Description", ComparingType.String));
+
+        private Report GetBooksQuoteReport(ReportRequestParameters x) => SymbolReport(x,
+            s => _httpClient.GetQuotes([s.Id], false, x.CancellationToken)?.Quotes?.Quote?
+                .Select(z => new object[] { z.Symbol, z.Bid ?? double.NaN, z.BidSize, z.Ask ?? double.NaN, z.AskSize, z.Last ?? double.NaN, z.Volume }),
+            (Resources.Symbol, ComparingType.String), ("Bid", ComparingType.Double), ("Bid size", ComparingType.Double),
+            ("Ask", ComparingType.Double), ("Ask size", ComparingType.Double), ("Last", ComparingType.Double), ("Volume", ComparingType.Double));
+
+        private Report GetOptionsExpirationsReport(ReportRequestParameters x) => SymbolReport(x,
+            s => Expirations(s, x).Select(d => new object[] { d }),
+            ("Expiration", ComparingType.DateTime));
+
+        private Report GetOptionsChainReport(ReportRequestParameters x) => SymbolReport(x,
+            s => Chains(s, x).Select(o => new object[] { o.Symbol, o.ExpirationDate, o.Strike, o.OptionType, o.Description }),
+            (Resources.Symbol, ComparingType.String), ("Expiration", ComparingType.DateTime), ("Strike", ComparingType.Double),
+            ("Option type", ComparingType.String), ("Description", ComparingType.String));
+
+        private Report GetOptionsStrikesReport(ReportRequestParameters x) => SymbolReport(x,
+            s => Chains(s, x).Select(o => (o.ExpirationDate, o.Strike)).Distinct().Select(o => new object[] { o.ExpirationDate, o.Strike }),
+            ("Expiration", ComparingType.DateTime), ("Strike", ComparingType.Double));
+
+        private IEnumerable<DateTime> Expirations(Symbol s, ReportRequestParameters x)
+            => _httpClient.GetOptionExpirations(s.Id, token: x.CancellationToken)?.Expirations?.Date ?? [];
+
+        private IEnumerable<RestApi.Models.MarketData.Symbols.Option> Chains(Symbol s, ReportRequestParameters x)
+            => Expirations(s, x).SelectMany(d => _httpClient.GetOptionChain(s.Id, d, token: x.CancellationToken)?.Options?.Option ?? []);
+
+        /// <summary>The market's days of the current month (the symbol chooses nothing: the calendar is the market's).</summary>
+        private Report GetCalendarReport(ReportRequestParameters x) => SymbolReport(x,
+            _ => _httpClient.GetMarketCalendar(DateTime.UtcNow.Year, DateTime.UtcNow.Month, x.CancellationToken)?.Calendar?.Days?.Day?
+                .Select(d => new object[] { d.Date, d.Status, d.Description }),
+            ("Date", ComparingType.String), (Resources.Status, ComparingType.String), ("Description", ComparingType.String));
+
+        private Report GetTimeSalesHistoryReport(ReportRequestParameters x) => TimeSalesReport(x, Period.MIN1);
+
+        private Report GetTickHistoryReport(ReportRequestParameters x) => TimeSalesReport(x, Period.TICK1);
+
+        /// <summary>Time and sales of the symbol at the period's interval, back as far as the mode allows one-minute data.</summary>
+        private Report TimeSalesReport(ReportRequestParameters x, Period period) => SymbolReport(x,
+            s => RestClient.GetTimeSales(냊낮, s.Id, GetPeriod(period),
+                    TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow - GetPeriod(Period.MIN1, 냛넌), 냛낷),
+                    TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, 냛낷), 냛넌, x.CancellationToken)?.Series?.Data?
+                .Select(d => new object[] { DateTimeOffset.FromUnixTimeMilliseconds(d.TimeStamp).UtcDateTime, period == Period.TICK1 ? d.Price : d.Close, d.Volume }),
+            (Resources.Time, ComparingType.DateTime), (Resources.Price, ComparingType.Double), ("Volume", ComparingType.Double));
+
+        private Report GetCorporateCalendarReport(ReportRequestParameters x) => SymbolReport(x,
+            s => _httpClient.GetCorporateCalendars([s.Id], x.CancellationToken)?.SelectMany(r => r.Results ?? [])
+                .SelectMany(r => (r.Tables?.CorporateCalendars ?? []).Select(c => new object[]
+                {
+                    r.Type, r.Id, c.CompanyId, c.BeginDateTime, c.EndFateTime, c.EventType, c.EstimatedDateForNextEvent, c.Event,
+                    c.EventFiscalYear, c.EventStatus, c.TimeZone
+                })),
+            (Resources.Type, ComparingType.String), (Resources.Id, ComparingType.String), ("Company id", ComparingType.String),
+            ("Begin", ComparingType.String), ("End", ComparingType.String), ("Event type", ComparingType.Int),
+            ("Estimated date for next event", ComparingType.String), ("Event", ComparingType.String), ("Fiscal year", ComparingType.Int),
+            ("Event status", ComparingType.String), ("Time zone", ComparingType.String));
+
+        private static Report Absent(string name) => throw new NotSupportedException("{" + name + "}: this report's builder is not in this build");
+
+        private Report GetProductionTypeReport(ReportRequestParameters x) => Absent(nameof(GetProductionTypeReport));
+        private Report GetStatusReport(ReportRequestParameters x) => Absent(nameof(GetStatusReport));
+        private Report GetHistoricalPricingReport(ReportRequestParameters x) => Absent(nameof(GetHistoricalPricingReport));
+        private Report GetHistoricalPriceReport(ReportRequestParameters x) => Absent(nameof(GetHistoricalPriceReport));
+        private Report GetCorporateFundamentalsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateFundamentalsReport));
+        private Report GetCorporateEventsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateEventsReport));
+        private Report GetCorporateCalendarIdsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateCalendarIdsReport));
+        private Report GetCorporateCalendarChangesReport(ReportRequestParameters x) => Absent(nameof(GetCorporateCalendarChangesReport));
+        private Report GetCorporateFundamentalsIdReport(ReportRequestParameters x) => Absent(nameof(GetCorporateFundamentalsIdReport));
+        private Report GetCorporateFundamentalsChangesReport(ReportRequestParameters x) => Absent(nameof(GetCorporateFundamentalsChangesReport));
+        private Report GetCorporateEventsIdsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateEventsIdsReport));
+        private Report GetCorporateEventsChangesReport(ReportRequestParameters x) => Absent(nameof(GetCorporateEventsChangesReport));
+    }
+}
+
+namespace ElraZo.RestApi
+{
+    /// <summary>The account calls and rows the account reports of ElraZo.3 name (the part's REST calls under them).</summary>
+    internal static class AccountReportCalls
+    {
+        /// <summary>A page of the account's history events of the type.</summary>
+        internal static HistoryRootObject GetHistoryAccount(this HttpClient client, string accountId, string eventType, DateTime start, DateTime end, int page, int limit, CancellationToken token)
+            => client.GetHistory(accountId, eventType, start, end, limit, page, token);
+
+        /// <summary>A page of the account's closed positions (gain/loss).</summary>
+        internal static GainLossRootObject GetHistoryAccount(this HttpClient client, string accountId, DateTime start, DateTime end, int page, int limit, CancellationToken token)
+            => client.GetGainLoss(accountId, start, end, limit, page, token);
+
+        /// <summary>An execution row: amount, type, price, quantity, symbol, description, time.</summary>
+        internal static ReportRow Get(this Event e)
+            => new() { Values = [e.Amount, e.Type, e.Trade?.Price, e.Trade?.Quantity, e.Trade?.Symbol, e.Trade?.Description, e.Date] };
+
+        /// <summary>An order row in the columns of the orders report (the reply names no account, type, local status, reason or iteration).</summary>
+        internal static ReportRow Get(this Order o) => new()
+        {
+            Values = [o.Id.ToString(), o.Type, o.Symbol, o.Side, o.Quantity, o.Status, o.Duration, o.Price, o.AvgFillPrice, o.ExecQuantity,
+                o.LastFillPrice, o.LastFillQuantity, o.RemainingQuantity, o.CreateDate, o.TransactionDate, o.Class, null, o.StopPrice,
+                null, null, null, null]
+        };
+
+        internal static ReportRow Get(this ClosedPosition p) => new()
+        {
+            Values = [p.CloseDate, p.Cost, p.GainLoss, p.GainLossPercent, p.OpenDate, p.Proceeds, p.Quantity, p.Symbol, p.Term]
+        };
+    }
+}

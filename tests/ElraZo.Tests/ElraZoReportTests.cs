@@ -1,0 +1,92 @@
+using System.Globalization;
+using TradingPlatform.BusinessLayer;
+
+namespace ElraZo.Tests;
+
+/// <summary>Reports as the program asks for them: the connection's report types (the vendor's metadata), Core.GetReport.</summary>
+[Collection(ElraZoCollection.Name)]
+public sealed class ElraZoReportTests
+{
+    private readonly ElraZoFixture fixture;
+
+    public ElraZoReportTests(ElraZoFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    private Report Run(ReportTypeId id, params (string Name, object Value)[] values)
+    {
+        var type = fixture.Connection.BusinessObjects.ReportTypes.Single(t => t.Id == (int)id);
+        foreach (var (name, value) in values)
+            type.Settings.Single(s => s.Name == name).Value = value;
+        return Core.Instance.GetReport(new ReportRequestParameters { ReportType = type });
+    }
+
+    private static object[] Row(Report report, string column, object value)
+    {
+        var index = report.Columns.FindIndex(c => c.Header == column);
+        return report.Rows.Select(r => r.Values).Single(v => Equals(v[index], value));
+    }
+
+    [Fact]
+    public void AccountReportsListTheExecutionsOrdersAndGainLossOfTheAccount()
+    {
+        // the account reports page through the history and gain/loss (page and page size in their places) and read the orders
+        fixture.Server.AddSecurity("IBM", a.r.냤(), a.r.낝(), "IBM");
+        fixture.Server.AddTrade("IBM", DateTime.UtcNow.AddMinutes(-2), 200, 1);
+        fixture.Server.SubmitOrder(ElraZoFixture.AccountId, new() { ["class"] = "equity", ["symbol"] = "IBM", ["side"] = "buy", ["quantity"] = "4", ["type"] = "market", ["duration"] = "day" });
+        fixture.Server.AddTrade("IBM", DateTime.UtcNow.AddMinutes(-1), 210, 1);
+        var sold = System.Text.Json.Nodes.JsonNode.Parse(fixture.Server.SubmitOrder(ElraZoFixture.AccountId,
+            new() { ["class"] = "equity", ["symbol"] = "IBM", ["side"] = "sell", ["quantity"] = "4", ["type"] = "market", ["duration"] = "day" }))!;
+        var account = fixture.Connection.BusinessObjects.GetAccount(ElraZoFixture.AccountId);
+        var settings = new (string, object)[]
+        {
+            (Resources.Account, account), (Resources.StartDate, DateTime.UtcNow.AddDays(-1)), (Resources.EndDate, DateTime.UtcNow.AddDays(1))
+        };
+
+        var executions = Run(ReportTypeId.ExecutionHistoryReport, settings);
+        var sale = Row(executions, Resources.Price, 210d);
+        Assert.Equal((-4d, "IBM", "trade"), (sale[3], sale[4], sale[1]));
+
+        var orders = Run(ReportTypeId.OrdersReport, settings);
+        Assert.Equal(22, orders.Columns.Count);
+        var order = Row(orders, Resources.Id, sold["order"]!["id"]!.ToString());
+        Assert.Equal(("IBM", "sell", "filled", 210d), (order[2], order[3], order[5], order[8]));
+
+        var gainLoss = Run(ReportTypeId.GainLossHistory, settings);
+        var closed = Row(gainLoss, Resources.Symbol, "IBM");
+        Assert.Equal((800d, 40d, 5d, 840d, 4d), (closed[1], closed[2], closed[3], closed[5], closed[6]));
+    }
+
+    [Fact]
+    public void OptionsChainReportListsTheContractsOfEveryExpiration()
+    {
+        // a market report: the symbol's expirations, then each one's chain
+        var chain = Run(ReportTypeId.OptionsChain, (Resources.Symbol, fixture.Symbol("AAPL")));
+        Assert.Equal(new[] { "AAPL260116C00000000", "AAPL260116C00150000", "AAPL260116P00150000" },
+            chain.Rows.Select(r => (string)r.Values[0]).Order().ToArray());
+        Assert.All(chain.Rows, r => Assert.Equal(new DateTime(2026, 1, 16), r.Values[1]));
+    }
+
+    [Fact]
+    public void CorporateCalendarReportReadsTheFundamentalsCalendars()
+    {
+        // a fundamentals report: the company's calendar events from beta/markets/fundamentals/calendars
+        fixture.Server.AddCorporateEvent("MSFT", "0C000008GZ", new DateTime(2026, 1, 28), 1, "Earnings release", 2026, "Confirmed");
+        var report = Run(ReportTypeId.CorporateCalendarReport, (Resources.Symbol, fixture.Symbol("MSFT")));
+        var row = Assert.Single(report.Rows).Values;
+        Assert.Equal(("0C000008GZ", "2026-01-28", 1, "Earnings release", 2026, "Confirmed"), (row[2], row[3], row[5], row[7], row[8], row[9]));
+    }
+
+    [Fact]
+    public void ReportWithoutItsBuilderRefuses_RefusedRequestPassesTheServersFaultOn()
+    {
+        // the listed reports whose builders are not in the build refuse; a report whose request the server refuses (ticks
+        // at an interval it does not serve) fails with the server's fault text
+        var refused = Assert.Throws<NotSupportedException>(() => Run(ReportTypeId.Status, (Resources.Symbol, fixture.Symbol("AAPL"))));
+        Assert.Contains("GetStatusReport", refused.Message);
+
+        var failed = Assert.ThrowsAny<Exception>(() => Run(ReportTypeId.TickHistory, (Resources.Symbol, fixture.Symbol("AAPL"))));
+        Assert.Equal("Invalid interval " + a.r.냢(), failed.Message);
+    }
+}
