@@ -2,7 +2,7 @@
 // 넌넌醴敎 (the fiscal month/quarter cells), 제어, 냀냎 and 넌化 (a figure with its ratio). They stand nowhere in the
 // repository and their calls do not tell what they compute, so none is guessed: each refuses (NotSupportedException),
 // which the builders catch and log, giving the report's header without rows. Nothing in this build calls the
-// builders (GenerateReport, ElraZo.3.cs, is left out).
+// builders (GenerateReport, ElraZo.3.cs, does not name them).
 namespace ElraZo
 {
     internal static class ReportHelpers
