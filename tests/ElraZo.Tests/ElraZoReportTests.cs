@@ -31,7 +31,7 @@ public sealed class ElraZoReportTests
     [Fact]
     public void AccountReportsListTheExecutionsOrdersAndGainLossOfTheAccount()
     {
-        // the account reports page through the history and gain/loss (page and page size in their places) and read the orders
+        // account reports: executions and gain/loss paged from the account (page and page size in place), its orders
         fixture.Server.AddSecurity("IBM", a.r.냤(), a.r.낝(), "IBM");
         fixture.Server.AddTrade("IBM", DateTime.UtcNow.AddMinutes(-2), 200, 1);
         fixture.Server.SubmitOrder(ElraZoFixture.AccountId, new() { ["class"] = "equity", ["symbol"] = "IBM", ["side"] = "buy", ["quantity"] = "4", ["type"] = "market", ["duration"] = "day" });
@@ -81,8 +81,7 @@ public sealed class ElraZoReportTests
     [Fact]
     public void ReportWithoutItsBuilderRefuses_RefusedRequestPassesTheServersFaultOn()
     {
-        // the listed reports whose builders are not in the build refuse; a report whose request the server refuses (ticks
-        // at an interval it does not serve) fails with the server's fault text
+        // error paths: a listed report without its builder refuses; a request the server refuses fails with its fault text
         var refused = Assert.Throws<NotSupportedException>(() => Run(ReportTypeId.Status, (Resources.Symbol, fixture.Symbol("AAPL"))));
         Assert.Contains("GetStatusReport", refused.Message);
 
