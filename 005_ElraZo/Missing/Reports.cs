@@ -1,6 +1,6 @@
 // What the reports of ElraZo.3.cs (GetReportsMetaData, GenerateReport and its account builders) use and nothing in the
 // repository defines: the report ids, the Resources names (the part's resource table is absent: setting, report and
-// column names are this build's own; the history event type asked for and kept is the brokerage's "trade"), the REST
+// column names are markers made from their names; the history event type asked for and kept is the brokerage's "trade"), the REST
 // names the account builders call, the rows their models give, and the 21 builders GenerateReport names that stand
 // nowhere. Those whose name and the part's REST calls tell the work are written: symbol look-up, book quote, option
 // expirations, chain and strikes, market calendar, time and sales (one-minute) and ticks over the connection's
@@ -26,24 +26,24 @@ namespace ElraZo
 
     internal static class Resources
     {
-        internal const string Account = "Account", StartDate = "Start date", EndDate = "End date", Symbol = "Symbol";
-        internal const string OrderExecutions = "Order executions", AccountOrders = "Account orders", GainLoss = "Gain/loss";
-        internal const string TickHistory = "Tick history", TimeSalesHistory = "Time and sales history", SymbolLookup = "Symbol look-up";
-        internal const string ProductionType = "Production type", BookQuote = "Book quote", OptionsChain = "Options chain";
-        internal const string OptionStrikes = "Option strikes", OptionsExpirations = "Options expirations", Status = "Status";
-        internal const string Calendar = "Calendar", HistoricalPricing = "Historical pricing", HistoricalPrice = "Historical price";
-        internal const string CorporateCalendar = "Corporate calendar", CorporateFundamentals = "Corporate fundamentals";
-        internal const string CorporateEvents = "Corporate events", CorporateCalendarIds = "Corporate calendar ids";
-        internal const string CorporateCalendarChanges = "Corporate calendar changes", CorporateFundamentalsId = "Corporate fundamentals id";
-        internal const string CorporateFundamentalsChanges = "Corporate fundamentals changes", CorporateEventsIds = "Corporate events ids";
-        internal const string CorporateEventsChanges = "Corporate events changes";
-        internal const string Amount = "Amount", Type = "Type", Price = "Price", Quantity = "Quantity", Parameters = "Parameters", Time = "Time";
-        internal const string Id = "Id", OrderType = "Order type", Side = "Side", OrderStatus = "Order status", Duration = "Duration";
-        internal const string AverageFillPrice = "Average fill price", ExecutedQuantity = "Executed quantity", LastFillPrice = "Last fill price";
-        internal const string LastFillQuantity = "Last fill quantity", RemainingQuantity = "Remaining quantity", CreateDate = "Create date";
-        internal const string TransactionDate = "Transaction date", Class = "Class", StopPrice = "Stop price", LocalStatus = "Local status";
-        internal const string Reason = "Reason", Iter = "Iter", CloseDate = "Close date", Cost = "Cost", Gain = "Gain", GainPercent = "Gain %";
-        internal const string OpenDate = "Open date", Proceeds = "Proceeds", Term = "Term";
+        internal const string Account = "{Account}", StartDate = "{StartDate}", EndDate = "{EndDate}", Symbol = "{Symbol}";
+        internal const string OrderExecutions = "{OrderExecutions}", AccountOrders = "{AccountOrders}", GainLoss = "{GainLoss}";
+        internal const string TickHistory = "{TickHistory}", TimeSalesHistory = "{TimeSalesHistory}", SymbolLookup = "{SymbolLookup}";
+        internal const string ProductionType = "{ProductionType}", BookQuote = "{BookQuote}", OptionsChain = "{OptionsChain}";
+        internal const string OptionStrikes = "{OptionStrikes}", OptionsExpirations = "{OptionsExpirations}", Status = "{Status}";
+        internal const string Calendar = "{Calendar}", HistoricalPricing = "{HistoricalPricing}", HistoricalPrice = "{HistoricalPrice}";
+        internal const string CorporateCalendar = "{CorporateCalendar}", CorporateFundamentals = "{CorporateFundamentals}";
+        internal const string CorporateEvents = "{CorporateEvents}", CorporateCalendarIds = "{CorporateCalendarIds}";
+        internal const string CorporateCalendarChanges = "{CorporateCalendarChanges}", CorporateFundamentalsId = "{CorporateFundamentalsId}";
+        internal const string CorporateFundamentalsChanges = "{CorporateFundamentalsChanges}", CorporateEventsIds = "{CorporateEventsIds}";
+        internal const string CorporateEventsChanges = "{CorporateEventsChanges}";
+        internal const string Amount = "{Amount}", Type = "{Type}", Price = "{Price}", Quantity = "{Quantity}", Parameters = "{Parameters}", Time = "{Time}";
+        internal const string Id = "{Id}", OrderType = "{OrderType}", Side = "{Side}", OrderStatus = "{OrderStatus}", Duration = "{Duration}";
+        internal const string AverageFillPrice = "{AverageFillPrice}", ExecutedQuantity = "{ExecutedQuantity}", LastFillPrice = "{LastFillPrice}";
+        internal const string LastFillQuantity = "{LastFillQuantity}", RemainingQuantity = "{RemainingQuantity}", CreateDate = "{CreateDate}";
+        internal const string TransactionDate = "{TransactionDate}", Class = "{Class}", StopPrice = "{StopPrice}", LocalStatus = "{LocalStatus}";
+        internal const string Reason = "{Reason}", Iter = "{Iter}", CloseDate = "{CloseDate}", Cost = "{Cost}", Gain = "{Gain}", GainPercent = "{GainPercent}";
+        internal const string OpenDate = "{OpenDate}", Proceeds = "{Proceeds}", Term = "{Term}";
         internal const string Trade = Brokerage.Symbol.Constants.Trade, EventType = Brokerage.Symbol.Constants.Trade;
     }
 
