@@ -4,7 +4,8 @@
 // opened with a bullet-private token may subscribe the private topics, where the account's order changes are
 // pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange),
 // and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
-// position.change on /contract/position:{symbol}); a changed account row is pushed on /account/balance. Private requests are checked like the exchange does:
+// position.change on /contract/position:{symbol}); a changed account row is pushed on /account/balance, a changed futures
+// wallet (GET /api/v1/account-overview?currency=) on /contractAccount/wallet (availableBalance.change, orderMargin.change). Private requests are checked like the exchange does:
 // KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
 // signed with the secret (key version 2).
 using System.Collections.Concurrent;
@@ -47,6 +48,7 @@ public sealed class KuCoinTestServer : LocalServer
     private readonly List<TradeRow> trades = new();
     private readonly ConcurrentDictionary<(string Currency, string Type), (double Balance, double Holds)> accounts = new();
     private readonly ConcurrentDictionary<string, OrderRow> orders = new();
+    private readonly ConcurrentDictionary<string, (double Equity, double Available, double OrderMargin, double Frozen)> wallets = new();
     private readonly ConcurrentDictionary<WebSocketSession, ConcurrentDictionary<string, byte>> subscriptions = new();
     private long nextId;
 
@@ -91,6 +93,15 @@ public sealed class KuCoinTestServer : LocalServer
             ["currency"] = currency, ["total"] = Num(balance), ["available"] = Num(balance - holds), ["hold"] = Num(holds),
             ["relationEvent"] = type + ".transfer", ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
         });
+    }
+
+    /// <summary>Sets the futures wallet of a margin currency; connected private sessions get its available-balance and order-margin changes.</summary>
+    public void SetFuturesAccount(string currency, double equity, double available, double orderMargin, double frozen)
+    {
+        wallets[currency] = (equity, available, orderMargin, frozen);
+        var ts = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString();
+        PushPrivate("/contractAccount/wallet", "availableBalance.change", new JsonObject { ["availableBalance"] = available, ["holdBalance"] = frozen, ["currency"] = currency, ["timestamp"] = ts });
+        PushPrivate("/contractAccount/wallet", "orderMargin.change", new JsonObject { ["orderMargin"] = orderMargin, ["currency"] = currency, ["timestamp"] = ts });
     }
 
     /// <summary>Topics some session subscribed to.</summary>
@@ -158,7 +169,7 @@ public sealed class KuCoinTestServer : LocalServer
                     return Ok(new JsonArray(contracts.Select(c => (JsonNode)new JsonObject
                     {
                         ["symbol"] = c.Symbol, ["rootSymbol"] = c.Base, ["type"] = c.Expire == null ? "FFWCSX" : "FFICSX", ["baseCurrency"] = c.Base, ["quoteCurrency"] = c.Quote,
-                        ["multiplier"] = c.Multiplier, ["lotSize"] = c.LotSize, ["tickSize"] = c.TickSize, ["maxOrderQty"] = c.MaxOrderQty, ["isInverse"] = false,
+                        ["multiplier"] = c.Multiplier, ["lotSize"] = c.LotSize, ["tickSize"] = c.TickSize, ["maxOrderQty"] = c.MaxOrderQty, ["isInverse"] = c.Multiplier < 0,
                         ["expireDate"] = c.Expire == null ? null : new DateTimeOffset(c.Expire.Value).ToUnixTimeMilliseconds(), ["status"] = "Open", ["maxLeverage"] = 100
                     }).ToArray()));
             case ("GET", "/api/v1/kline/query"):
@@ -196,7 +207,7 @@ public sealed class KuCoinTestServer : LocalServer
                     }).ToArray()));
         }
 
-        if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders") && r.Path != "/api/v1/positions")
+        if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders") && r.Path != "/api/v1/positions" && r.Path != "/api/v1/account-overview")
             return Fail(404, "404000", "Not found");
         if (!Authorized(r))
             return Fail(401, "400005", "Invalid KC-API-SIGN");
@@ -207,6 +218,19 @@ public sealed class KuCoinTestServer : LocalServer
                 ["id"] = a.Key.Currency + "-" + a.Key.Type, ["currency"] = a.Key.Currency, ["type"] = a.Key.Type,
                 ["balance"] = Num(a.Value.Balance), ["available"] = Num(a.Value.Balance - a.Value.Holds), ["holds"] = Num(a.Value.Holds)
             }).ToArray()));
+
+        if (r.Method == "GET" && r.Path == "/api/v1/account-overview")
+        {
+            // A currency the account holds no futures wallet in is refused.
+            var currency = q.GetValueOrDefault("currency");
+            if (!wallets.TryGetValue(currency ?? string.Empty, out var w))
+                return Fail(400, "100001", "currency not supported");
+            return Ok(new JsonObject
+            {
+                ["accountEquity"] = w.Equity, ["unrealisedPNL"] = 0, ["marginBalance"] = w.Equity, ["positionMargin"] = 0, ["orderMargin"] = w.OrderMargin,
+                ["frozenFunds"] = w.Frozen, ["availableBalance"] = w.Available, ["currency"] = currency
+            });
+        }
 
         if (r.Method == "GET" && r.Path == "/api/v1/positions")
             return Ok(new JsonArray(positions.Values.Where(p => p.Quantity != 0).Select(p => (JsonNode)PositionJson(p)).ToArray()));

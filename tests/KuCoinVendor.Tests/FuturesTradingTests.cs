@@ -52,4 +52,41 @@ public sealed class FuturesTradingTests
             connection.Disconnect();
         }
     }
+
+    // Futures balances: the wallet of each contract's margin currency (XBT for the inverse XBTMH25) reaches the core's
+    // account beside the spot ones, and follows the futures wallet topic.
+    [Fact]
+    public void FuturesWalletBalancesReachTheAccount_AndFollowTheWalletTopic()
+    {
+        var connection = BehindGuardKuCoinVendor.CreateConnection(string.Empty, fixture.Server.HttpUrl, KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        var connected = connection.Connect();
+        Assert.True(connected.Success, connected.Message);
+        try
+        {
+            var account = Assert.IsType<CryptoAccount>(connection.BusinessObjects.Accounts.Single());
+            Assert.Equal(0.02, account.Balances.Single(b => b.AssetId == "XBT/contractAccount/wallet").TotalBalance);
+            var usdt = account.Balances.Single(b => b.AssetId == "USDT/contractAccount/wallet");
+            Assert.Equal((510d, 400d, 110d, 500d), (usdt.TotalBalance, usdt.AvailableBalance, usdt.ReservedBalance, usdt.Equity));
+
+            fixture.WaitFor(() => fixture.Server.IsSubscribed("/contractAccount/wallet"), "the wallet topic");
+            fixture.Server.SetFuturesAccount("USDT", 500, 300, 150, 10);
+            fixture.WaitFor(() => usdt.AvailableBalance == 300, "the wallet change");
+            Assert.Equal((510d, 210d), (usdt.TotalBalance, usdt.ReservedBalance));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    // Error path: the exchange refuses a margin currency's wallet, so the futures connection fails with its message.
+    [Fact]
+    public void RefusedFuturesWalletFailsTheConnection()
+    {
+        using var server = new KuCoinServer.KuCoinTestServer(KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        server.AddContract("ETHUSDTM", "ETH", "USDT", 0.01, 1, 0.01, 1000000);
+        var result = BehindGuardKuCoinVendor.CreateConnection(string.Empty, server.HttpUrl, KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase).Connect();
+        Assert.False(result.Success);
+        Assert.Contains("100001", result.Message);
+    }
 }

@@ -5,7 +5,7 @@ namespace KuCoinVendor.Tests;
 
 /// <summary>
 /// One replacement KuCoin for all tests (BTC-USDT and ETH-USDT, minute klines and trades of BTC-USDT, a perpetual and a dated futures contract, USDT and BTC
-/// trade balances), the core initialized from the output folder (which holds the vendor part), and two connected
+/// trade balances, USDT and XBT futures wallets), the core initialized from the output folder (which holds the vendor part), and two connected
 /// connections whose settings point the vendor at the server: a public one (spot and futures) and a private (keyed, spot) one.
 /// </summary>
 public sealed class KuCoinFixture : IDisposable
@@ -33,6 +33,8 @@ public sealed class KuCoinFixture : IDisposable
         Server.SetAccount("USDT", "trade", 1000, 0);
         Server.SetAccount("BTC", "trade", 0.5, 0.1);
         Server.SetAccount("USDT", "main", 50, 0);
+        Server.SetFuturesAccount("USDT", 500, 400, 50, 10);
+        Server.SetFuturesAccount("XBT", 0.02, 0.02, 0, 0);
 
         Core.Instance.Initialize();
         Public = BehindGuardKuCoinVendor.CreateConnection(Server.HttpUrl, Server.HttpUrl);

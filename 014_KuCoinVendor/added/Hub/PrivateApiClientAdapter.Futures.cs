@@ -7,10 +7,12 @@ namespace KuCoinVendor.Hub
     using System.Linq;
     using System.Threading;
     using global::KuCoinVendor.Api;
+    using global::KuCoinVendor.API.DerivativeExchange;
     using ConnectionInfo = global::KuCoinVendor.Api.Models.ConnectionInfo;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
+    using TradingPlatform.BusinessLayer.Utils;
     using PositionData = global::냬.PositionData;
     using PositionChangeEvent = global::납.PositionChangeEvent;
 
@@ -19,8 +21,11 @@ namespace KuCoinVendor.Hub
     /// requests to the futures environment place (POST /api/v1/orders, size in contracts, leverage) and cancel
     /// (DELETE /api/v1/orders/{id}) orders and list the working orders and the positions (the part's PositionData);
     /// the futures private feed (its own bullet-private token) carries the order changes of PrivateTopics.TradeOrders
-    /// (handled as the spot ones) and the position changes of PrivateTopics.Position (PositionChangeEvent): one with
-    /// a quantity replaces the position, one without (a mark-price change) updates its PnL figures.
+    /// (handled as the spot ones), the position changes of PrivateTopics.Position (PositionChangeEvent): one with
+    /// a quantity replaces the position, one without (a mark-price change) updates its PnL figures, and the wallet
+    /// changes of PrivateTopics.Wallet (WSWallet) to the futures balances: one DerivativeBalance per margin currency of
+    /// the contracts (the quote, the base of an inverse one) from /api/v1/account-overview, on the wallet account under
+    /// its own asset (currency + the wallet topic), apart from the spot balance of the same currency.
     /// </summary>
     internal partial class PrivateApiClientAdapter
     {
@@ -28,6 +33,7 @@ namespace KuCoinVendor.Hub
         private KuCoinRestClient futuresRest;
         private KuCoinStream futuresStream;
         private readonly ConcurrentDictionary<string, PositionData> positions = new();
+        private readonly ConcurrentDictionary<string, DerivativeBalance> futuresBalances = new();
 
         private void InitFutures(IClientSettings[] settings)
         {
@@ -53,6 +59,15 @@ namespace KuCoinVendor.Hub
             foreach (var order in page?.Items ?? [])
                 this.openOrders[order.Id] = this.CreateOpenOrder(order);
 
+            var crossRates = new CrossRateCache();
+            foreach (var currency in this.Contracts.Values.Select(c => c.IsInverse ? c.BaseCurrency : c.QuoteCurrency).Distinct())
+            {
+                var overview = this.futuresRest.Get<WSWalletBalance>("/api/v1/account-overview?currency=" + currency, token, out error);
+                if (!string.IsNullOrEmpty(error))
+                    return ConnectionResult.CreateFail(error);
+                (this.futuresBalances[currency] = new DerivativeBalance(currency + PrivateTopics.Wallet, currency, crossRates)).Update(overview);
+            }
+
             var info = this.futuresRest.Post<ConnectionInfo>("/api/v1/bullet-private", null, token, out error);
             if (!string.IsNullOrEmpty(error))
                 return ConnectionResult.CreateFail(error);
@@ -61,6 +76,7 @@ namespace KuCoinVendor.Hub
                 this.futuresStream = new KuCoinStream(this.OnPrivateMessage);
                 this.futuresStream.Connect(info, token);
                 this.futuresStream.Subscribe(PrivateTopics.TradeOrders, true);
+                this.futuresStream.Subscribe(PrivateTopics.Wallet, true);
                 // The position topic takes the contracts, comma-separated, after its colon.
                 if (!this.Contracts.IsEmpty)
                     this.futuresStream.Subscribe(PrivateTopics.Position + ":" + string.Join(",", this.Contracts.Keys), true);
@@ -86,6 +102,19 @@ namespace KuCoinVendor.Hub
             OpenTime = p.OpenTime,
             LiquidationPrice = p.LiquidationPrice ?? double.NaN
         };
+
+        private MessageCryptoAssetBalances CreateBalances(DerivativeBalance b) => new()
+        {
+            AccountId = this.AccountId,
+            AssetId = b.Id,
+            TotalBalance = b.TotalBalance ?? 0,
+            AvailableBalance = b.AvailableBalance ?? 0,
+            ReservedBalance = (b.TotalBalance - b.AvailableBalance) ?? 0,
+            Equity = b.AccountEquity ?? 0
+        };
+
+        public override IList<MessageAsset> GetAssets(CancellationToken token)
+            => base.GetAssets(token).Concat(this.futuresBalances.Values.Select(b => new MessageAsset { Id = b.Id, Name = b.Currency, MinimumChange = 1e-8 })).ToList();
 
         private TradingOperationResult PlaceFuturesOrder(PlaceOrderRequestParameters parameters)
         {
@@ -126,6 +155,21 @@ namespace KuCoinVendor.Hub
         private void OnFuturesMessage(JObject message)
         {
             var topic = (string)message["topic"];
+            if (topic == PrivateTopics.Wallet)
+            {
+                var wallet = message["data"]?.ToObject<WSWallet>();
+                if (wallet?.Currency == null || !this.futuresBalances.TryGetValue(wallet.Currency, out var balance))
+                    return;
+                if ((string)message["subject"] == EventSubjects.OrderMarginChange)
+                    balance.Update((냬.냬냛)wallet);
+                else if ((string)message["subject"] == EventSubjects.AvailableBalanceChange)
+                    balance.Update((냬.냬냌)wallet);
+                else
+                    return;
+                this.PushMessage(this.CreateBalances(balance));
+                return;
+            }
+
             if (topic == null || !topic.StartsWith(PrivateTopics.Position + ":") || (string)message["subject"] != EventSubjects.PositionChange)
                 return;
             var change = message["data"]?.ToObject<PositionChangeEvent>();

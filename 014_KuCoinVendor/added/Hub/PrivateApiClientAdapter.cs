@@ -80,7 +80,7 @@ namespace KuCoinVendor.Hub
                     AvailableBalance = g.Sum(a => a.Available),
                     ReservedBalance = g.Sum(a => a.Holds),
                     Equity = g.Sum(a => a.Balance)
-                }).ToList();
+                }).Concat(this.futuresBalances.Values.Select(this.CreateBalances)).ToList();
 
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
             => new List<OrderType> { new LimitOrderType(TimeInForce.GTC), new MarketOrderType(TimeInForce.GTC) };
