@@ -13,7 +13,7 @@ internal static class a
         /// <summary>The change reason PositionChangeEvent.IsMarkPriceChanged compares with.</summary>
         internal static string 낒낗() => "{낒낗}";
 
-        /// <summary>The BTC and the two USD quote assets DerivativeBalance values a futures balance in.</summary>
+        /// <summary>The assets DerivativeBalance.Update asks cross rates to (for its TotalInBTC, then TotalInUSD).</summary>
         internal static string 낒냡() => "{낒냡}";
         internal static string 냧() => "{냧}";
         internal static string 냫() => "{냫}";
