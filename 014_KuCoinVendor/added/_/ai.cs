@@ -12,5 +12,10 @@ internal static class a
 
         /// <summary>The change reason PositionChangeEvent.IsMarkPriceChanged compares with.</summary>
         internal static string 낒낗() => "{낒낗}";
+
+        /// <summary>The assets DerivativeBalance.Update asks cross rates to (for its TotalInBTC, then TotalInUSD).</summary>
+        internal static string 낒냡() => "{낒냡}";
+        internal static string 냧() => "{냧}";
+        internal static string 냫() => "{냫}";
     }
 }
