@@ -11,11 +11,11 @@ namespace GateIOVendor
     using static GateIO_Public_API_Client;
 
     /// <summary>
-    /// The keyed vendor's account stream, positions and trade history. After Connect it subscribes, signed, the private
-    /// channels the part's private client names (spot orders and user trades on the spot stream; futures orders, user
-    /// trades and positions on each settle's stream, scoped to the user id) for the loaded pairs and contracts, and turns
-    /// their pushes into the core's order, trade and position messages: an order's fill or the exchange's cancel reaches
-    /// the core as an updated open order, then a close with its order-history entry.
+    /// The keyed vendor's account stream, positions, trade and order history. After Connect it subscribes, signed, the
+    /// private channels the part's private client names (spot orders, user trades and balances on the spot stream;
+    /// futures orders, user trades, positions and balances on each settle's stream, scoped to the user id) for the loaded
+    /// pairs and contracts, and turns their pushes into the core's order, trade, position and balance messages: an order's
+    /// fill or the exchange's cancel reaches the core as an updated open order, then a close with its order-history entry.
     /// </summary>
     internal partial class GateIO_Private_API_Vendor
     {
@@ -32,6 +32,7 @@ namespace GateIOVendor
                 var pairs = this.SpotPairs.Keys.ToArray();
                 spot.SubscribeSigned(GateIOWebsocketChannels.SpotOrders, key, secret, pairs);
                 spot.SubscribeSigned(GateIOWebsocketChannels.SpotUserTrades, key, secret, pairs);
+                spot.SubscribeSigned(GateIOWebsocketChannels.SpotBalances, key, secret);
             }
 
             foreach (var settle in this.Settles)
@@ -42,6 +43,8 @@ namespace GateIOVendor
                 var payload = new[] { this.UserId }.Concat(names).ToArray();
                 foreach (var channel in new[] { GateIOWebsocketChannels.FuturesOrders, GateIOWebsocketChannels.FuturesUserTrades, GateIOWebsocketChannels.FuturesPositions })
                     stream.SubscribeSigned(channel, key, secret, payload);
+                // The balance channel gets the user id only.
+                stream.SubscribeSigned(GateIOWebsocketChannels.FuturesBalances, key, secret, this.UserId);
             }
         }
 
@@ -74,6 +77,23 @@ namespace GateIOVendor
                     }
 
                     break;
+                case GateIOWebsocketChannels.SpotBalances:
+                    foreach (var b in items)
+                        this.OnBalance(this.SpotBalance((string)b["currency"], D(b["available"]), D(b["freeze"])));
+                    break;
+                case GateIOWebsocketChannels.FuturesBalances:
+                    foreach (var b in items)
+                    {
+                        // The push holds the new balance only: the reserved part and the unrealised profit stay as last known.
+                        string account = this.FuturesAccountId(market), asset = ((string)b["currency"] ?? market).ToUpperInvariant();
+                        MessageCryptoAssetBalances last;
+                        lock (this.balances)
+                            last = this.balances.FirstOrDefault(x => x.AccountId == account && x.AssetId == asset);
+                        double total = D(b["balance"]), reserved = last?.ReservedBalance ?? 0;
+                        this.OnBalance(new MessageCryptoAssetBalances { AccountId = account, AssetId = asset, TotalBalance = total, AvailableBalance = total - reserved, ReservedBalance = reserved, Equity = total + (last == null ? 0 : last.Equity - last.TotalBalance) });
+                    }
+
+                    break;
                 default:
                     base.OnStreamMessage(market, message);
                     break;
@@ -95,7 +115,20 @@ namespace GateIOVendor
 
             this.openOrders.TryRemove(order.OrderId, out _);
             this.PushMessage(new MessageCloseOrder { OrderId = order.OrderId });
-            this.PushMessage(new MessageOrderHistory(order) { Status = finishAs == "filled" ? OrderStatus.Filled : OrderStatus.Cancelled });
+            this.PushMessage(History(order, finishAs));
+        }
+
+        private static MessageOrderHistory History(MessageOpenOrder order, string finishAs) => new(order) { Status = finishAs == "filled" ? OrderStatus.Filled : OrderStatus.Cancelled };
+
+        private void OnBalance(MessageCryptoAssetBalances balance)
+        {
+            lock (this.balances)
+            {
+                this.balances.RemoveAll(b => b.AccountId == balance.AccountId && b.AssetId == balance.AssetId);
+                this.balances.Add(balance);
+            }
+
+            this.PushMessage(balance);
         }
 
         private string OrderTypeOf(string orderId) => orderId != null && this.openOrders.TryGetValue(orderId, out var o) ? o.OrderTypeId : null;
@@ -121,7 +154,7 @@ namespace GateIOVendor
             return new MessageTrade(symbolId)
             {
                 TradeId = (string)t["id"],
-                AccountId = this.AccountId,
+                AccountId = this.FuturesAccountId(settle),
                 OrderId = (string)t["order_id"],
                 PositionId = symbolId,
                 OrderTypeId = this.OrderTypeOf((string)t["order_id"]),
@@ -141,7 +174,7 @@ namespace GateIOVendor
             return new MessageOpenPosition(symbolId)
             {
                 PositionId = symbolId,
-                AccountId = this.AccountId,
+                AccountId = this.FuturesAccountId(settle),
                 Side = size < 0 ? Side.Sell : Side.Buy,
                 Quantity = Math.Abs(size),
                 OpenPrice = D(p["entry_price"]),
@@ -170,26 +203,41 @@ namespace GateIOVendor
         public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
         {
             var token = parameters.CancellationToken;
-            long from = new DateTimeOffset(parameters.From.ToUniversalTime()).ToUnixTimeSeconds();
-            long to = new DateTimeOffset((parameters.To == default ? DateTime.UtcNow : parameters.To).ToUniversalTime()).ToUnixTimeSeconds();
             var trades = new Dictionary<string, MessageTrade>();
             if (this.Settings.Products.UseSpot)
-                this.LoadTrades("/spot/my_trades", from, to, token, this.CreateSpotTrade, trades);
+                this.LoadPages("/spot/my_trades", null, parameters.From, parameters.To, token, this.CreateSpotTrade, t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
             foreach (var settle in this.Settles)
-                this.LoadTrades($"/futures/{settle}/my_trades_timerange", from, to, token, t => this.CreateFuturesTrade(t, settle), trades);
+                this.LoadPages($"/futures/{settle}/my_trades_timerange", null, parameters.From, parameters.To, token, t => this.CreateFuturesTrade(t, settle), t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
             return trades.Values.Where(t => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(t.SymbolId)).OrderBy(t => t.DateTime).ToList();
         }
 
-        private void LoadTrades(string path, long from, long to, CancellationToken token, Func<JObject, MessageTrade> create, Dictionary<string, MessageTrade> trades)
+        /// <summary>
+        /// The account's finished orders between From and To, each as it ended (filled or cancelled): spot
+        /// /spot/orders?status=finished, futures /futures/{settle}/orders_timerange, paged as the trades are.
+        /// </summary>
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters)
+        {
+            var token = parameters.CancellationToken;
+            var orders = new Dictionary<string, MessageOrderHistory>();
+            if (this.Settings.Products.UseSpot)
+                this.LoadPages("/spot/orders", "status=finished&", parameters.From, parameters.To, token, o => History(this.CreateSpotOrder(o), (string)o["finish_as"]), h => h.OrderId, h => h.LastUpdateTime, orders);
+            foreach (var settle in this.Settles)
+                this.LoadPages($"/futures/{settle}/orders_timerange", null, parameters.From, parameters.To, token, o => History(this.CreateFuturesOrder(o, settle), (string)o["finish_as"]), h => h.OrderId, h => h.LastUpdateTime, orders);
+            return orders.Values.Where(h => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(h.SymbolId)).OrderBy(h => h.LastUpdateTime).ToList();
+        }
+
+        private void LoadPages<T>(string path, string query, DateTime fromTime, DateTime toTime, CancellationToken token, Func<JObject, T> create, Func<T, string> key, Func<T, DateTime> time, Dictionary<string, T> items)
         {
             const int limit = 100;
+            long from = new DateTimeOffset(fromTime.ToUniversalTime()).ToUnixTimeSeconds();
+            long to = new DateTimeOffset((toTime == default ? DateTime.UtcNow : toTime).ToUniversalTime()).ToUnixTimeSeconds();
             while (!token.IsCancellationRequested)
             {
-                var page = (this.Client.Get(path, $"from={from}&to={to}&limit={limit}", token, out _) ?? new JArray()).OfType<JObject>().Select(create).ToList();
-                int added = page.Count(t => trades.TryAdd(t.SymbolId + "|" + t.TradeId, t));
+                var page = (this.Client.Get(path, $"{query}from={from}&to={to}&limit={limit}", token, out _) ?? new JArray()).OfType<JObject>().Select(create).ToList();
+                int added = page.Count(t => items.TryAdd(key(t), t));
                 if (page.Count < limit || added == 0)
                     break;
-                to = new DateTimeOffset(page.Min(t => t.DateTime)).ToUnixTimeSeconds();
+                to = new DateTimeOffset(page.Min(time)).ToUnixTimeSeconds();
             }
         }
     }

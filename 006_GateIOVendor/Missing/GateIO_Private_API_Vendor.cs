@@ -5,6 +5,7 @@ namespace GateIOVendor
     using System.Collections.Generic;
     using System.Globalization;
     using System.Linq;
+    using System.Net.Http;
     using System.Threading;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
@@ -15,7 +16,8 @@ namespace GateIOVendor
     /// The vendor the wrapper creates for the keyed (Real) connection: the public market data of the chosen markets
     /// plus the signed account: spot balances (/spot/accounts) and futures balances (/futures/{settle}/accounts),
     /// open orders, placing limit and market orders (spot: POST /spot/orders; futures: POST /futures/{settle}/orders
-    /// with a signed size) and cancelling them.
+    /// with a signed size), amending and cancelling them. The exchange keeps each settle's futures account apart from
+    /// the spot account (both hold USDT), so each is a crypto account of its own.
     /// </summary>
     internal partial class GateIO_Private_API_Vendor : GateIO_Public_API_Vendor
     {
@@ -28,6 +30,8 @@ namespace GateIOVendor
             => this.PrivateSettings = settings;
 
         internal string AccountId => ExchangeId + " " + this.PrivateSettings.ApiKey;
+
+        private string FuturesAccountId(string settle) => this.AccountId + " " + settle;
 
         public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
         {
@@ -59,10 +63,7 @@ namespace GateIOVendor
                 if (error != null)
                     return false;
                 foreach (var a in spot.OfType<JObject>())
-                {
-                    double available = D(a["available"]), locked = D(a["locked"]);
-                    loaded.Add(new MessageCryptoAssetBalances { AccountId = this.AccountId, AssetId = (string)a["currency"], AvailableBalance = available, ReservedBalance = locked, TotalBalance = available + locked, Equity = available + locked });
-                }
+                    loaded.Add(this.SpotBalance((string)a["currency"], D(a["available"]), D(a["locked"])));
             }
 
             foreach (var settle in this.Settles)
@@ -74,7 +75,7 @@ namespace GateIOVendor
                     continue;
                 this.futuresUserId ??= (string)f["user"];
                 double total = D(f["total"]), available = D(f["available"]);
-                loaded.Add(new MessageCryptoAssetBalances { AccountId = this.AccountId, AssetId = ((string)f["currency"] ?? settle).ToUpperInvariant(), TotalBalance = total, AvailableBalance = available, ReservedBalance = total - available, Equity = total + D(f["unrealised_pnl"]) });
+                loaded.Add(new MessageCryptoAssetBalances { AccountId = this.FuturesAccountId(settle), AssetId = ((string)f["currency"] ?? settle).ToUpperInvariant(), TotalBalance = total, AvailableBalance = available, ReservedBalance = total - available, Equity = total + D(f["unrealised_pnl"]) });
             }
 
             lock (this.balances)
@@ -110,8 +111,12 @@ namespace GateIOVendor
             return true;
         }
 
+        private MessageCryptoAssetBalances SpotBalance(string currency, double available, double locked)
+            => new() { AccountId = this.AccountId, AssetId = currency, AvailableBalance = available, ReservedBalance = locked, TotalBalance = available + locked, Equity = available + locked };
+
         public override IList<MessageAccount> GetAccounts(CancellationToken token)
-            => new List<MessageAccount> { new() { AccountId = this.AccountId, AccountName = this.AccountId, AssetId = "USDT" } };
+            => (this.Settings.Products.UseSpot ? new[] { (this.AccountId, "USDT") } : new (string, string)[0]).Concat(this.Settles.Select(s => (this.FuturesAccountId(s), s.ToUpperInvariant())))
+                .Select(a => (MessageAccount)new MessageCryptoAccount { AccountId = a.Item1, AccountName = a.Item1, AssetId = a.Item2 }).ToList();
 
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
         {
@@ -149,7 +154,7 @@ namespace GateIOVendor
             return new MessageOpenOrder(ContractId((string)o["contract"], settle))
             {
                 OrderId = (string)o["id"],
-                AccountId = this.AccountId,
+                AccountId = this.FuturesAccountId(settle),
                 Side = size < 0 ? Side.Sell : Side.Buy,
                 OrderTypeId = price == 0 ? OrderType.Market : OrderType.Limit,
                 Price = price,
@@ -234,6 +239,44 @@ namespace GateIOVendor
             this.openOrders.TryRemove(parameters.OrderId, out _);
             this.PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
             return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+        }
+
+        /// <summary>
+        /// Amends a resting order, as the part's private client does: a spot order's price, then its amount, one field
+        /// a call (PATCH /spot/orders/{id}; a refused price sends no amount); a contract's price and size in one call
+        /// (PUT /futures/{settle}/orders/{id}, the size signed as placed).
+        /// </summary>
+        public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
+        {
+            if (!this.openOrders.TryGetValue(parameters.OrderId, out var order))
+                return TradingOperationResult.CreateError(parameters.RequestId, "Unknown order: " + parameters.OrderId);
+            JObject amended = null;
+            string error = null;
+            bool futures = this.Contracts.TryGetValue(order.SymbolId, out var contract);
+            if (futures)
+            {
+                var body = new Dictionary<string, object> { ["size"] = (long)(order.Side == Side.Sell ? -parameters.Quantity : parameters.Quantity), ["price"] = Text(parameters.Price) };
+                amended = this.Client.Send(HttpMethod.Put, $"/futures/{contract.Settle}/orders/{order.OrderId}", null, body, parameters.CancellationToken, out error) as JObject;
+            }
+            else
+            {
+                foreach (var (field, value, old) in new[] { ("price", parameters.Price, order.Price), ("amount", parameters.Quantity, order.TotalQuantity) })
+                {
+                    if (value != old && error == null)
+                        amended = this.Client.Send(HttpMethod.Patch, $"/spot/orders/{order.OrderId}", null, new Dictionary<string, string> { ["currency_pair"] = order.SymbolId, [field] = Text(value) }, parameters.CancellationToken, out error) as JObject ?? amended;
+                }
+            }
+
+            if (error != null)
+                return TradingOperationResult.CreateError(parameters.RequestId, error);
+            if (amended != null)
+            {
+                var open = futures ? this.CreateFuturesOrder(amended, contract.Settle) : this.CreateSpotOrder(amended);
+                this.openOrders[open.OrderId] = open;
+                this.PushMessage(open);
+            }
+
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, order.OrderId);
         }
     }
 

@@ -1,11 +1,14 @@
 // Stands in for the Gate.io exchange's account side: the signed private v4 WebSocket channels (spot.orders,
-// spot.usertrades, futures.orders, futures.usertrades, futures.positions; auth {method, KEY, SIGN} with
+// spot.usertrades, spot.balances, futures.orders, futures.usertrades, futures.positions, futures.balances; auth {method, KEY, SIGN} with
 // SIGN = hex(HMAC-SHA512(secret, SignPrefix + channel + SignMiddle + time)), method AuthMethod, the three texts set by
 // the caller as the vendor's own hidden strings give them; futures ones scoped to the user id),
-// the exchange's own fills and cancels of resting orders pushed on them, USDT-settled positions kept from the fills,
-// and the REST routes of positions and the account's fills (spot /spot/my_trades, futures
-// /futures/usdt/my_trades_timerange, from/to in seconds, newest first, limit a page).
+// the exchange's own fills and cancels of resting orders pushed on them, balance changes, USDT-settled positions kept
+// from the fills, amending resting orders (spot PATCH /spot/orders/{id} one field a call, futures PUT
+// /futures/usdt/orders/{id}), and the REST routes of positions, the account's fills (spot /spot/my_trades, futures
+// /futures/usdt/my_trades_timerange) and finished orders (spot /spot/orders?status=finished, futures
+// /futures/usdt/orders_timerange), from/to in seconds, newest first, limit a page.
 using System.Collections.Concurrent;
+using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.Json.Nodes;
@@ -17,7 +20,8 @@ public sealed partial class GateIOTestServer
 {
     public const string UserId = "10001";
 
-    private static readonly HashSet<string> PrivateChannels = new() { "spot.orders", "spot.usertrades", "futures.orders", "futures.usertrades", "futures.positions" };
+    private static readonly HashSet<string> PrivateChannels = new() { "spot.orders", "spot.usertrades", "spot.balances", "futures.orders", "futures.usertrades", "futures.positions", "futures.balances" };
+    private (double Total, double Available) futuresAccount;
     private readonly List<JsonObject> fills = new();
     private readonly ConcurrentDictionary<string, (long Size, double Entry)> positions = new();
 
@@ -33,7 +37,7 @@ public sealed partial class GateIOTestServer
         var payload = (json["payload"] as JsonArray ?? new JsonArray()).Select(p => (string)p).ToList();
         string sign = Convert.ToHexString(HMACSHA512.HashData(Encoding.UTF8.GetBytes(secret), Encoding.UTF8.GetBytes(SignPrefix + channel + SignMiddle + time))).ToLowerInvariant();
         string error = (string)json["auth"]?["method"] != AuthMethod || (string)json["auth"]?["KEY"] != apiKey || (string)json["auth"]?["SIGN"] != sign ? "Signature mismatch"
-            : channel.StartsWith("futures.") && (payload.Count < 2 || payload[0] != UserId) ? "Invalid user id"
+            : channel.StartsWith("futures.") && (payload.Count < (channel == "futures.balances" ? 1 : 2) || payload[0] != UserId) ? "Invalid user id"
             : payload.Count == 0 ? "Empty payload" : null;
         if (error != null)
         {
@@ -42,7 +46,8 @@ public sealed partial class GateIOTestServer
             return;
         }
 
-        foreach (var p in channel.StartsWith("futures.") ? payload.Skip(1) : payload)
+        // A balance channel is the account's, not a market's: it is published under an empty payload.
+        foreach (var p in channel.EndsWith(".balances") ? new[] { "" } : channel.StartsWith("futures.") ? payload.Skip(1) : payload)
             keys[channel + "|" + p] = 0;
         session.Send(new JsonObject { ["time"] = time, ["channel"] = channel, ["event"] = "subscribe", ["result"] = new JsonObject { ["status"] = "success" } }.ToJsonString());
     }
@@ -53,19 +58,19 @@ public sealed partial class GateIOTestServer
         return new JsonObject
         {
             ["id"] = long.Parse(o.Id), ["contract"] = o.Symbol, ["size"] = sign * (long)o.Amount, ["left"] = sign * (long)o.Left, ["price"] = Num(o.Price), ["tif"] = "gtc",
-            ["status"] = o.Open ? "open" : "finished", ["finish_as"] = finishAs, ["create_time"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds()
+            ["status"] = o.Open ? "open" : "finished", ["finish_as"] = finishAs, ["create_time"] = o.Created.ToUnixTimeSeconds()
         };
     }
 
     /// <summary>An order's change on its private channel: event put/update/finish (spot), status open/finished (futures).</summary>
     private void PushOrder(OrderRow o, string @event, string finishAs)
     {
+        o.FinishAs = finishAs;
+        o.Updated = DateTimeOffset.UtcNow;
         if (o.Market == "spot")
         {
             var row = SpotOrder(o);
             row["event"] = @event;
-            row["finish_as"] = finishAs;
-            row["update_time_ms"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
             Publish("spot.orders", o.Symbol, new JsonArray(row));
         }
         else
@@ -117,22 +122,58 @@ public sealed partial class GateIOTestServer
         PushOrder(o, "finish", "cancelled");
     }
 
+    /// <summary>Sets the USDT-settled futures account; a change of its total is pushed on futures.balances.</summary>
+    public void SetFuturesAccount(double total, double available)
+    {
+        futuresAccount = (total, available);
+        Publish("futures.balances", "", new JsonArray(new JsonObject { ["balance"] = total, ["currency"] = "usdt", ["user"] = UserId, ["time"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), ["type"] = "dnw" }));
+    }
+
+    /// <summary>Amends a resting order: spot PATCH with one of price/amount, futures PUT with price and the size signed as placed.</summary>
+    private HttpResponseData Amend(string method, string path, string body)
+    {
+        string market = method == "PATCH" && path.StartsWith("/spot/orders/") ? "spot" : method == "PUT" && path.StartsWith("/futures/usdt/orders/") ? "futures" : null;
+        if (market == null)
+            return null;
+        var b = JsonNode.Parse(body);
+        if (!orders.TryGetValue(path[(path.LastIndexOf('/') + 1)..], out var o) || !o.Open || o.Market != market || (market == "spot" && (string)b["currency_pair"] != o.Symbol))
+            return Fail(404, "ORDER_NOT_FOUND", "Order not found");
+        double filled = o.Amount - o.Left, amount = market == "spot" ? b["amount"] is JsonNode a ? double.Parse((string)a, CultureInfo.InvariantCulture) : o.Amount : Math.Abs((long)b["size"]);
+        if (market == "futures" && Math.Sign((long)b["size"]) != (o.Side == "sell" ? -1 : 1))
+            return Fail(400, "INVALID_PARAM_VALUE", "Order side cannot be changed");
+        if (amount <= filled)
+            return Fail(400, "INVALID_PARAM_VALUE", "Amount not above the filled part");
+        if (b["price"] is JsonNode price)
+            o.Price = double.Parse((string)price, CultureInfo.InvariantCulture);
+        (o.Amount, o.Left) = (amount, amount - filled);
+        PushOrder(o, "update", null);
+        return Ok(market == "spot" ? SpotOrder(o) : FuturesOrder(o, null));
+    }
+
     private static JsonObject Position(string contract, (long Size, double Entry) p) => new()
     {
         ["user"] = long.Parse(UserId), ["contract"] = contract, ["size"] = p.Size, ["entry_price"] = Num(p.Entry), ["liq_price"] = Num(p.Size == 0 ? 0 : p.Entry * (p.Size > 0 ? 0.5 : 1.5)), ["mode"] = "single"
     };
 
-    private HttpResponseData AccountRoute(string method, string path, IReadOnlyDictionary<string, string> q)
+    private HttpResponseData AccountRoute(string method, string path, IReadOnlyDictionary<string, string> q, string body)
     {
         if (method != "GET")
-            return null;
+            return Amend(method, path, body);
         if (path == "/futures/usdt/positions")
             return Ok(new JsonArray(positions.Select(p => (JsonNode)Position(p.Key, p.Value)).ToArray()));
+        long from = long.Parse(q.GetValueOrDefault("from", "0")) * 1000, to = long.Parse(q.GetValueOrDefault("to", (long.MaxValue / 1000).ToString())) * 1000 + 999;
+        int limit = int.Parse(q.GetValueOrDefault("limit", "100"));
+        // Finished orders: spot by their last change, futures by their creation (as the exchange pages them).
+        if ((path == "/spot/orders" && q.GetValueOrDefault("status") == "finished") || path == "/futures/usdt/orders_timerange")
+        {
+            bool spot = path == "/spot/orders";
+            return Ok(new JsonArray(orders.Values.Where(o => !o.Open && o.Market == (spot ? "spot" : "futures"))
+                .Select(o => (Order: o, Ms: (spot ? o.Updated : o.Created).ToUnixTimeMilliseconds())).Where(o => o.Ms >= from && o.Ms <= to)
+                .OrderByDescending(o => o.Ms).Take(limit).Select(o => (JsonNode)(spot ? SpotOrder(o.Order) : FuturesOrder(o.Order, o.Order.FinishAs))).ToArray()));
+        }
         string market = path == "/spot/my_trades" ? "spot" : path == "/futures/usdt/my_trades_timerange" ? "futures" : null;
         if (market == null)
             return null;
-        long from = long.Parse(q.GetValueOrDefault("from", "0")) * 1000, to = long.Parse(q.GetValueOrDefault("to", (long.MaxValue / 1000).ToString())) * 1000 + 999;
-        int limit = int.Parse(q.GetValueOrDefault("limit", "100"));
         lock (fills)
             return Ok(new JsonArray(fills.Where(f => (string)f["market"] == market)
                 .Select(f => (Fill: f, Ms: long.Parse(f["create_time_ms"].ToString()))).Where(f => f.Ms >= from && f.Ms <= to)

@@ -1,6 +1,6 @@
 // Stands in for the Gate.io exchange: the APIv4 REST routes the 006 vendor calls (spot currency pairs, time,
-// candlesticks and trades; futures contracts and candlesticks; signed spot and futures accounts, open orders, placing and
-// cancelling spot and USDT-settled futures orders) and the v4 WebSocket streams (subscribe/unsubscribe of channels, "update" pushes) on 127.0.0.1.
+// candlesticks and trades; futures contracts and candlesticks; signed spot and futures accounts, open and finished orders,
+// placing, amending and cancelling spot and USDT-settled futures orders) and the v4 WebSocket streams (subscribe/unsubscribe of channels, "update" pushes) on 127.0.0.1.
 // Signed requests are checked as the exchange documents them: KEY, Timestamp and
 // SIGN = hex(HMAC-SHA512(secret, METHOD\n/api/v4/path\nquery\nhex(SHA512(body))\ntimestamp)).
 using System.Collections.Concurrent;
@@ -17,7 +17,12 @@ public sealed partial class GateIOTestServer : LocalServer
     public sealed record OrderRow(string Id, string Market, string Symbol, string Side, string Type, double Price, double Amount)
     {
         public bool Open { get; set; } = true;
+        public double Price { get; set; } = Price;
+        public double Amount { get; set; } = Amount;
         public double Left { get; set; } = Amount;
+        public string FinishAs { get; set; }
+        public DateTimeOffset Created { get; } = DateTimeOffset.UtcNow;
+        public DateTimeOffset Updated { get; set; } = DateTimeOffset.UtcNow;
     }
 
     private readonly string apiKey, secret;
@@ -61,7 +66,15 @@ public sealed partial class GateIOTestServer : LocalServer
         lock (spotTrades) spotTrades.Add(new JsonObject { ["id"] = Interlocked.Increment(ref nextId).ToString(), ["currency_pair"] = pair, ["create_time_ms"] = Num(ms), ["side"] = side, ["amount"] = Num(amount), ["price"] = Num(price) });
     }
 
-    public void SetSpotAccount(string currency, double available, double locked = 0) => spotAccounts[currency] = (available, locked);
+    /// <summary>Sets a spot balance; a change is pushed on spot.balances.</summary>
+    public void SetSpotAccount(string currency, double available, double locked = 0)
+    {
+        spotAccounts[currency] = (available, locked);
+        Publish("spot.balances", "", new JsonArray(new JsonObject
+        {
+            ["timestamp"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds().ToString(), ["user"] = UserId, ["currency"] = currency, ["total"] = Num(available + locked), ["available"] = Num(available), ["freeze"] = Num(locked)
+        }));
+    }
 
     public bool IsSubscribed(string channel, string payload) => subscriptions.Any(s => s.Key.IsOpen && s.Value.ContainsKey(channel + "|" + payload));
 
@@ -112,7 +125,8 @@ public sealed partial class GateIOTestServer : LocalServer
     private JsonObject SpotOrder(OrderRow o) => new()
     {
         ["id"] = o.Id, ["currency_pair"] = o.Symbol, ["side"] = o.Side, ["type"] = o.Type, ["price"] = Num(o.Price), ["amount"] = Num(o.Amount),
-        ["left"] = Num(o.Left), ["time_in_force"] = "gtc", ["status"] = o.Open ? "open" : "cancelled", ["create_time_ms"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+        ["left"] = Num(o.Left), ["time_in_force"] = "gtc", ["status"] = o.Open ? "open" : o.FinishAs == "filled" ? "closed" : "cancelled", ["finish_as"] = o.FinishAs,
+        ["create_time_ms"] = o.Created.ToUnixTimeMilliseconds(), ["update_time_ms"] = o.Updated.ToUnixTimeMilliseconds()
     };
 
     protected override HttpResponseData OnHttp(HttpRequestData r)
@@ -155,7 +169,7 @@ public sealed partial class GateIOTestServer : LocalServer
             case ("GET", "/spot/accounts"):
                 return Ok(new JsonArray(spotAccounts.Select(a => (JsonNode)new JsonObject { ["currency"] = a.Key, ["available"] = Num(a.Value.Available), ["locked"] = Num(a.Value.Locked) }).ToArray()));
             case ("GET", "/futures/usdt/accounts"):
-                return Ok(new JsonObject { ["user"] = long.Parse(UserId), ["currency"] = "USDT", ["total"] = "0", ["available"] = "0", ["unrealised_pnl"] = "0" });
+                return Ok(new JsonObject { ["user"] = long.Parse(UserId), ["currency"] = "USDT", ["total"] = Num(futuresAccount.Total), ["available"] = Num(futuresAccount.Available), ["unrealised_pnl"] = "0" });
             case ("GET", "/futures/usdt/orders"):
                 return Ok(new JsonArray(orders.Values.Where(o => o.Open && o.Market == "futures" && q.GetValueOrDefault("status") == "open").Select(o => (JsonNode)FuturesOrder(o, null)).ToArray()));
             case ("GET", "/spot/open_orders"):
@@ -173,6 +187,7 @@ public sealed partial class GateIOTestServer : LocalServer
                     b["price"] == null ? 0 : double.Parse((string)b["price"], CultureInfo.InvariantCulture), double.Parse((string)b["amount"], CultureInfo.InvariantCulture));
                 // A market order fills at once; a limit order rests.
                 o.Open = o.Type == "limit";
+                o.FinishAs = o.Open ? null : "filled";
                 orders[o.Id] = o;
                 if (o.Open)
                     PushOrder(o, "put", null);
@@ -191,7 +206,7 @@ public sealed partial class GateIOTestServer : LocalServer
                 // A futures size is whole contracts, negative to sell; price "0" is a market order.
                 long size = (long)b["size"];
                 double price = double.Parse((string)b["price"], CultureInfo.InvariantCulture);
-                var o = new OrderRow(Interlocked.Increment(ref nextId).ToString(), "futures", contract, size < 0 ? "sell" : "buy", price == 0 ? "market" : "limit", price, Math.Abs(size)) { Open = price != 0 };
+                var o = new OrderRow(Interlocked.Increment(ref nextId).ToString(), "futures", contract, size < 0 ? "sell" : "buy", price == 0 ? "market" : "limit", price, Math.Abs(size)) { Open = price != 0, FinishAs = price != 0 ? null : "filled" };
                 orders[o.Id] = o;
                 if (o.Open)
                     PushOrder(o, "put", null);
@@ -223,6 +238,6 @@ public sealed partial class GateIOTestServer : LocalServer
             return Ok(SpotOrder(o));
         }
 
-        return AccountRoute(method, path, q) ?? Fail(404, "NOT_FOUND", method + " " + path);
+        return AccountRoute(method, path, q, r.Body) ?? Fail(404, "NOT_FOUND", method + " " + path);
     }
 }

@@ -11,17 +11,7 @@ public sealed class AccountStreamTests
 
     public AccountStreamTests(GateIOFixture fixture) => this.fixture = fixture;
 
-    private Order Place(string symbolId, Side side, double price, double quantity)
-    {
-        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
-        {
-            Symbol = fixture.Private.BusinessObjects.GetSymbol(symbolId), Account = fixture.Private.BusinessObjects.Accounts.Single(),
-            Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity, TimeInForce = TimeInForce.GTC
-        });
-        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
-        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) != null, "the order");
-        return Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id);
-    }
+    private Order Place(string symbolId, Side side, double price, double quantity) => GateIOVendorTests.Place(fixture, symbolId, side, price, quantity);
 
     [Fact]
     public void SpotFillAndExchangeCancel_ReachTheCore()
@@ -63,5 +53,34 @@ public sealed class AccountStreamTests
         var close = Place("BTC_USDT.usdt", Side.Sell, 41000, 4);
         fixture.Server.Fill(close.Id, 4, 41000);
         fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
+    }
+
+    // Job: orders history: finished spot and futures orders come back from the exchange as they ended.
+    [Fact]
+    public void OrdersHistory_HoldsFilledAndCancelledOrders()
+    {
+        var from = DateTime.UtcNow.AddMinutes(-1);
+        var filled = Place("ETH_USDT", Side.Sell, 2500, 0.1);
+        fixture.Server.Fill(filled.Id, 0.1, 2500);
+        var cancelled = Place("BTC_USDT.usdt", Side.Buy, 30000, 2);
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = cancelled }).Status);
+
+        var history = fixture.Private.GetOrdersHistory(new OrdersHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1), CancellationToken = CancellationToken.None });
+        Assert.Equal((OrderStatus.Filled, 0.1, "ETH_USDT"), history.Where(h => h.Id == filled.Id).Select(h => (h.Status, h.FilledQuantity, h.Symbol.Id)).Single());
+        Assert.Equal((OrderStatus.Cancelled, 2d, fixture.FuturesAccount), history.Where(h => h.Id == cancelled.Id).Select(h => (h.Status, h.TotalQuantity, (CryptoAccount)h.Account)).Single());
+    }
+
+    // Job: balance stream: spot and futures balance pushes reach their crypto accounts in the core.
+    [Fact]
+    public void BalancePushes_UpdateTheSpotAndFuturesAccounts()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotBalances, "") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesBalances, ""), "the balance channels");
+        fixture.Server.SetSpotAccount("BTC", 0.75, 0.25);
+        fixture.Server.SetFuturesAccount(500, 500);
+        fixture.WaitFor(() => fixture.SpotAccount.Balances.Any(b => b.AssetId == "BTC" && b.TotalBalance == 1), "the spot balance");
+        fixture.WaitFor(() => fixture.FuturesAccount.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance == 500), "the futures balance");
+        Assert.Equal((0.75, 0.25), fixture.SpotAccount.Balances.Where(b => b.AssetId == "BTC").Select(b => (b.AvailableBalance, b.ReservedBalance)).Single());
+        // The futures push does not touch the spot account's USDT.
+        Assert.Equal(1000, fixture.SpotAccount.Balances.Single(b => b.AssetId == "USDT").TotalBalance);
     }
 }

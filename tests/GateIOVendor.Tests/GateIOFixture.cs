@@ -47,6 +47,10 @@ public sealed class GateIOFixture : IDisposable
         Assert.True(result.Success, result.Message);
     }
 
+    /// <summary>The private connection's spot account and its USDT-settled futures account (the exchange keeps them apart).</summary>
+    public CryptoAccount SpotAccount => (CryptoAccount)Private.BusinessObjects.GetAccount("Gate.io " + ApiKey);
+    public CryptoAccount FuturesAccount => (CryptoAccount)Private.BusinessObjects.GetAccount("Gate.io " + ApiKey + " usdt");
+
     public void WaitFor(Func<bool> condition, string what)
         => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
 

@@ -78,15 +78,13 @@ public sealed class GateIOVendorTests
     public void PrivateConnection_BalancesAndSignedPlaceAndCancel()
     {
         int rejectedBefore = fixture.Server.RejectedSignatures;
-        var balances = fixture.Private.Vendor.GetCryptoAssetBalances(CancellationToken.None);
-        var usdt = balances.Single(b => b.AssetId == "USDT" && b.TotalBalance > 0);
+        var usdt = fixture.SpotAccount.Balances.Single(b => b.AssetId == "USDT");
         Assert.Equal((1000d, 900d, 100d), (usdt.TotalBalance, usdt.AvailableBalance, usdt.ReservedBalance));
 
-        var account = fixture.Private.BusinessObjects.Accounts.Single();
         var eth = fixture.Private.BusinessObjects.GetSymbol("ETH_USDT");
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
         {
-            Symbol = eth, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 1900, Quantity = 0.25, TimeInForce = TimeInForce.GTC
+            Symbol = eth, Account = fixture.SpotAccount, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 1900, Quantity = 0.25, TimeInForce = TimeInForce.GTC
         });
         Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
         var sent = fixture.Server.Orders.Single(o => o.Id == placed.OrderId);
@@ -98,6 +96,46 @@ public sealed class GateIOVendorTests
         Assert.False(sent.Open);
         fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) == null, "the order to leave");
         Assert.Equal(rejectedBefore, fixture.Server.RejectedSignatures);
+    }
+
+    // Job: modify order: a spot order's price and amount are amended (one PATCH each) and the core's order follows.
+    [Fact]
+    public void ModifyOrder_AmendsASpotOrdersPriceAndAmount()
+    {
+        var order = Place(fixture, "ETH_USDT", Side.Buy, 1900, 0.25);
+        var result = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters(order) { Price = 1950, Quantity = 0.4 });
+        Assert.Equal(TradingOperationResultStatus.Success, result.Status);
+        var sent = fixture.Server.Orders.Single(o => o.Id == order.Id);
+        Assert.Equal((1950d, 0.4), (sent.Price, sent.Amount));
+        fixture.WaitFor(() => order.Price == 1950 && order.TotalQuantity == 0.4, "the amended order");
+        Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+    }
+
+    // Error path: the exchange refuses an amount not above the filled part; its message is returned, the order stays.
+    [Fact]
+    public void ModifyOrder_RefusedByTheExchange_ReturnsItsMessage()
+    {
+        var order = Place(fixture, "ETH_USDT", Side.Buy, 1850, 0.5);
+        fixture.Server.Fill(order.Id, 0.3, 1850);
+        fixture.WaitFor(() => order.FilledQuantity == 0.3, "the partial fill");
+        var result = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters(order) { Quantity = 0.2 });
+        Assert.Equal(TradingOperationResultStatus.Failure, result.Status);
+        Assert.Contains("INVALID_PARAM_VALUE", result.Message);
+        Assert.Equal(0.5, fixture.Server.Orders.Single(o => o.Id == order.Id).Amount);
+        Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+    }
+
+    /// <summary>Places a limit order through the core and waits for it to be working there.</summary>
+    internal static Order Place(GateIOFixture fixture, string symbolId, Side side, double price, double quantity)
+    {
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Private.BusinessObjects.GetSymbol(symbolId), Account = symbolId.EndsWith(".usdt") ? fixture.FuturesAccount : fixture.SpotAccount,
+            Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) != null, "the order");
+        return Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id);
     }
 
     [Fact]
@@ -137,7 +175,7 @@ public sealed class GateIOFuturesTests
 
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
         {
-            Symbol = contract, Account = fixture.Private.BusinessObjects.Accounts.Single(), Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 41000, Quantity = 3, TimeInForce = TimeInForce.GTC
+            Symbol = contract, Account = fixture.FuturesAccount, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 41000, Quantity = 3, TimeInForce = TimeInForce.GTC
         });
         Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
         var sent = fixture.Server.Orders.Single(o => o.Id == placed.OrderId);
@@ -146,6 +184,18 @@ public sealed class GateIOFuturesTests
         var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) });
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
         Assert.False(sent.Open);
+    }
+
+    // Branch: a contract is amended in one PUT, its sell size kept negative (the exchange refuses a changed side).
+    [Fact]
+    public void ModifyOrder_AmendsAContractKeepingItsSide()
+    {
+        var order = GateIOVendorTests.Place(fixture, "BTC_USDT.usdt", Side.Sell, 42000, 2);
+        var result = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters(order) { Price = 42500, Quantity = 5 });
+        Assert.Equal(TradingOperationResultStatus.Success, result.Status);
+        var sent = fixture.Server.Orders.Single(o => o.Id == order.Id);
+        Assert.Equal(("sell", 42500d, 5d), (sent.Side, sent.Price, sent.Amount));
+        Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
     }
 
     [Fact]
