@@ -6,3 +6,7 @@ global using BracketTradingToolView = OrderTools.SlTpTradingTool;
 global using OrderTradeStyle = 냣.OrderTradingToolStyle;
 // the SL/TP tool's name for the answer of a rules check
 global using AllowedResult = TradingPlatform.BusinessLayer.RuleCheckResult;
+// the position style (h/position): the renderer's TradeStyle and the position controller's 냣널 are the repository's
+// P&L plate style (src/ChartTradingToolsStyles: P/L type, colouring by side or by profit, profit/loss plates and lines)
+global using TradeStyle = ChartTradingToolsStyles.PnlPlateStyle;
+global using 냣널 = ChartTradingToolsStyles.PnlPlateStyle;

@@ -1,5 +1,5 @@
 // Chart centre (h/charta): the styles of the chart's trading overlay that the trading-tools renderer creates and no
-// file of the repository defines: positions (TradeStyle), orders (OrderTradeStyle: buy/sell plates, the offset of
+// file of the repository defines: positions (TradeStyle: now the repository's P&L plate style, joined in Missing/ChartTrading, h/position), orders (OrderTradeStyle: buy/sell plates, the offset of
 // the order buttons: now the repository's 냣.OrderTradingToolStyle, joined in Missing/ChartTrading) and the user's trades (markers, their connecting line); built on the SL/TP style that is there.
 using System;
 using System.Collections.Generic;
@@ -9,20 +9,6 @@ using TradingPlatform.PresentationLayer.Plugins;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
-    /// <summary>The style of the position plates.</summary>
-    public class TradeStyle : SlTpTradingToolStyle
-    {
-        public TradeStyle(IChartTradingToolsFontsProvider fontsProvider)
-            : base(fontsProvider)
-        {
-            this.Visible = true;
-        }
-
-        /// <summary>Where the position's SL/TP plates sit: percent of the window's width from the edge (the SL/TP
-        /// tool's offset of position orders).</summary>
-        public int OffsetPercentage { get; set; }
-    }
-
     /// <summary>The style of the user's trade markers: shown or not, their billets, the line joining a position's
     /// trades, and whether they are drawn under the bars.</summary>
     public class UserTradeTradingToolStyle : SlTpTradingToolStyle

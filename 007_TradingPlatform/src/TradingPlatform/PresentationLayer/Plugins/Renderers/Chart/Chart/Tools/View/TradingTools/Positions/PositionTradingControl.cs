@@ -51,7 +51,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
                 Order order = Position.StopLoss;
                 if (order != null)
 				{
-					TradingToolViewBase view = renderer.낿(order.Id, typeof(넎내));
+					TradingToolViewBase view = renderer.GetToolByTicketAndType(order.Id, typeof(OrderTools.SlTpTradingTool));
 					if (view != null)
 						view.Collapsed = IsCollapsed;
 				}
@@ -59,7 +59,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 				order = Position.TakeProfit;
 				if (order != null)
 				{
-					TradingToolViewBase view = renderer.낿(order.Id, typeof(넎내));
+					TradingToolViewBase view = renderer.GetToolByTicketAndType(order.Id, typeof(OrderTools.SlTpTradingTool));
 					if (view != null)
 						view.Collapsed = IsCollapsed;
 				}
@@ -256,8 +256,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 			if (IsHovered && tradingToolStyle.ShowPriceLabel || !IsCollapsed)
 				shadowController.Draw(gr, tradingToolStyle.PlateBackgroundStyle.Brush, Rectangle);
 
-			glyphController.TextYCorrection = 난냒.낿(tradingToolStyle.FontsProvider.GlyphFont.Size);
-			glyphController.TextXCorrection = 난냒.낿();
+			glyphController.TextYCorrection = Global.GetTextYCorrection(tradingToolStyle.FontsProvider.GlyphFont.Size);
+			glyphController.TextXCorrection = Global.GetTextXCorrection();
 			glyphController.Draw(gr, plateStyle.Brush, plateHoverStyle.Brush, plateStyle.Pen, plateHoverStyle.Pen, textBrush, textHoverBrush, Height, tradingToolStyle.FontsProvider.GlyphFont);
 
 			// Pieces are chained left to right, each starting at the previous one's right edge, so
@@ -269,8 +269,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 			additionalTextRectangle.Draw(gr, plateStyle.Brush, plateHoverStyle.Brush, plateStyle.Pen, plateHoverStyle.Pen, textBrush, textHoverBrush, Height, tradingToolStyle.FontsProvider.TextFont);
 
 			closeGlyphController.Location = new Point(additionalTextRectangle.Rectangle.Right, Location.Y);
-			closeGlyphController.TextYCorrection = 난냒.낿(tradingToolStyle.FontsProvider.GlyphFont.Size);
-			closeGlyphController.TextXCorrection = 난냒.낿();
+			closeGlyphController.TextYCorrection = Global.GetTextYCorrection(tradingToolStyle.FontsProvider.GlyphFont.Size);
+			closeGlyphController.TextXCorrection = Global.GetTextXCorrection();
 			closeGlyphController.Draw(gr, plateStyle.Brush, plateHoverStyle.Brush, plateStyle.Pen, plateHoverStyle.Pen, textBrush, textHoverBrush, Height, tradingToolStyle.FontsProvider.GlyphFont);
 
 			if (tradingToolStyle.ShowPriceLabel)
@@ -437,7 +437,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 						// When the core returns no net result, a local calculation from the same
 						// parameters is used instead.
 						string formatted = pnL?.NetPnL == null
-							? 냣냓.낿(pnlParams.Symbol, pnlParams.Side, pnlParams.OpenPrice, pnlParams.ClosePrice, pnlParams.Quantity)
+							? PositionTextResolver.GetValue(pnlParams.Symbol, pnlParams.Side, pnlParams.OpenPrice, pnlParams.ClosePrice, pnlParams.Quantity)
 							: pnL.NetPnL.Format();
 
 						if (bracketsTradingToolStyle.StopLoss.PnLType == ChartTradingToolsRendererPnlType.TicksAndCurrency)
@@ -464,7 +464,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 					}
 					else if (pnlType == ChartTradingToolsRendererPnlType.Points)
 					{
-						string points = SymbolExtensions.GetFormattedPoints(Position.Symbol, Position.Side, CurrentSLPrice, openPrice);
+						string points = Position.Symbol.GetFormattedPoints(Position.Side, CurrentSLPrice, openPrice);
 						slPreviewController.Description = points + qf.낟냱();
 					}
 				}
@@ -536,7 +536,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 						PnL pnL = Core.Instance.CalculatePnL(pnlParams);
 
 						string formatted = pnL?.NetPnL == null
-							? 냣냓.낿(pnlParams.Symbol, pnlParams.Side, pnlParams.OpenPrice, pnlParams.ClosePrice, pnlParams.Quantity)
+							? PositionTextResolver.GetValue(pnlParams.Symbol, pnlParams.Side, pnlParams.OpenPrice, pnlParams.ClosePrice, pnlParams.Quantity)
 							: pnL.NetPnL.Format();
 
 						if (bracketsTradingToolStyle.TakeProfit.PnLType == ChartTradingToolsRendererPnlType.TicksAndCurrency)
@@ -562,7 +562,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 					}
 					else if (pnlType == ChartTradingToolsRendererPnlType.Points)
 					{
-						string points = SymbolExtensions.GetFormattedPoints(Position.Symbol, Position.Side, CurrentTPPrice, openPrice);
+						string points = Position.Symbol.GetFormattedPoints(Position.Side, CurrentTPPrice, openPrice);
 						tpPreviewController.Description = points + qf.낟냱();
 					}
 				}
