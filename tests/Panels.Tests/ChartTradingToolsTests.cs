@@ -63,6 +63,33 @@ public class ChartTradingTestVendor : Vendor
         return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
     }
 
+    public readonly List<string> Closed = new();
+    public readonly List<PlaceOrderRequestParameters> Placed = new();
+
+    public string OpenPosition(string symbolId, Side side, double price)
+    {
+        string id = "CP" + Guid.NewGuid().ToString("N")[..6];
+        this.PushMessage(new MessageOpenPosition(symbolId) { PositionId = id, AccountId = ACCOUNT_ID, Side = side, Quantity = 1, OpenPrice = price, OpenTime = DateTime.UtcNow });
+        return id;
+    }
+
+    public void Quote(string symbolId, double bid, double ask) => this.PushMessage(new Quote(symbolId, bid, 1, ask, 1, DateTime.UtcNow));
+
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
+    {
+        lock (this.Closed)
+            this.Closed.Add(parameters.PositionId);
+        this.PushMessage(new MessageClosePosition { PositionId = parameters.PositionId });
+        return TradingOperationResult.CreateSuccess(parameters.RequestId);
+    }
+
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+    {
+        lock (this.Placed)
+            this.Placed.Add(parameters);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, "CS" + this.Placed.Count);
+    }
+
     public static Connection Connection()
     {
         _ = TestMarket.Connection;
@@ -199,5 +226,72 @@ public class ChartTradingToolsTests
         Assert.True(modify.Price < 99.5);
         Assert.Equal(expected, modify.Price, 2);
         Assert.Equal(modify.Price, Tool(chart, id).Price);
+    });
+
+    /// <summary>A part of the position plate (a field of its controller) and its text.</summary>
+    private static (Rectangle Rectangle, string Text) PositionPlate(TradingToolViewBase tool, string part)
+    {
+        var controller = typeof(TradingToolViewBase).GetField("tradingObjectController", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(tool)!;
+        var field = controller.GetType().GetField(part, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(controller)!;
+        return ((Rectangle)field.GetType().GetProperty("Rectangle")!.GetValue(field)!, (string)field.GetType().GetProperty("Text")!.GetValue(field)!);
+    }
+
+    private static void Wait(Func<bool> condition)
+    {
+        for (int i = 0; i < 500 && !condition(); i++)
+            Thread.Sleep(20);
+    }
+
+    /// <summary>The mouse enters the chart at a point, moves there and presses.</summary>
+    private static void Press(Chart chart, int x, int y)
+    {
+        typeof(ChartBase).GetMethod("OnNativeMouseEnter", BindingFlags.NonPublic | BindingFlags.Instance)!
+            .Invoke(chart, [new TradingPlatform.BusinessLayer.Native.NativeMouseEventArgs(TradingPlatform.BusinessLayer.Native.NativeMouseButtons.None, 0, x, y, 0)]);
+        Mouse(chart, "Move", x, y);
+        Mouse(chart, "Down", x, y);
+    }
+
+    // An open position of the chart's symbol and account shows as the position view over the repository's position
+    // controller, its plate on the open price's row with the quantity, the P/L at the current price and the open price.
+    [Fact]
+    public void A_position_shows_its_plate_with_the_pnl() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, symbol) = TradingChart("CTP1");
+        vendor.Quote("CTP1", 100.5, 100.6);
+        string id = vendor.OpenPosition("CTP1", Side.Buy, 99.5);
+        Wait(() => Tool(chart, id) != null);
+
+        var tool = Tool(chart, id);
+        Assert.Equal("PositionTradingToolView", tool?.GetType().Name);
+        Assert.Equal("PositionTradingControl", typeof(TradingToolViewBase).GetField("tradingObjectController", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(tool)!.GetType().Name);
+        Assert.Equal(99.5, tool.Price);
+        Draw(chart).Dispose();
+        var position = Core.Instance.Positions.First(p => p.Id == id);
+        var pnl = position.NetPnL ?? position.GrossPnL;
+        Assert.True(pnl.Value > 0, pnl.Value.ToString());
+        var (rectangle, text) = PositionPlate(tool, "additionalTextRectangle");
+        Assert.Equal(pnl.Format(), text);
+        Assert.Equal(symbol.FormatQuantity(1, true), PositionPlate(tool, "textRectangle").Text);
+        Assert.True(rectangle.Width > 0);
+        Assert.InRange(rectangle.Top + rectangle.Height / 2, chart.MainWindow.PointsConverter.GetScreenY(99.5) - 4, chart.MainWindow.PointsConverter.GetScreenY(99.5) + 4);
+    });
+
+    // A click on the plate's close glyph closes the position through the core (the confirmation is answered yes): the
+    // broker gets the close and the position's view leaves the chart.
+    [Fact]
+    public void The_plates_close_glyph_closes_the_position() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, _) = TradingChart("CTP2");
+        vendor.Quote("CTP2", 100.5, 100.6);
+        string id = vendor.OpenPosition("CTP2", Side.Sell, 101);
+        Wait(() => Tool(chart, id) != null);
+        Draw(chart).Dispose();
+        var close = PositionPlate(Tool(chart, id), "closeGlyphController").Rectangle;
+        Press(chart, close.Left + close.Width / 2, close.Top + close.Height / 2);
+        Mouse(chart, "Up", close.Left + close.Width / 2, close.Top + close.Height / 2);
+        Wait(() => Tool(chart, id) == null);
+
+        Assert.Equal(id, Assert.Single(vendor.Closed, c => c == id));
+        Assert.Null(Tool(chart, id));
     });
 }
