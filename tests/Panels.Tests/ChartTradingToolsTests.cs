@@ -294,4 +294,31 @@ public class ChartTradingToolsTests
         Assert.Equal(id, Assert.Single(vendor.Closed, c => c == id));
         Assert.Null(Tool(chart, id));
     });
+
+    // Dragging the plate's take-profit preview above the price and letting go places the position's take-profit (the
+    // confirmation answered yes): a closing limit order of the position's quantity at the price under the mouse.
+    [Fact]
+    public void Dragging_a_take_profit_out_of_the_plate_places_a_closing_limit_order() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, symbol) = TradingChart("CTP3");
+        vendor.Quote("CTP3", 100.5, 100.6);
+        string id = vendor.OpenPosition("CTP3", Side.Buy, 99.5);
+        Wait(() => Tool(chart, id) != null);
+        Draw(chart).Dispose();
+        var preview = Plate(Tool(chart, id), "tpPreviewController");
+        int x = preview.Left + preview.Width / 2, y = preview.Top + preview.Height / 2;
+        int target = (int)chart.MainWindow.PointsConverter.GetScreenY(101.2);
+        Press(chart, x, y);
+        // a small first step keeps the mouse over the plate (the tool starts moving), then on to the target
+        foreach (int to in new[] { y - 2, y - 10, (y + target) / 2, target })
+            Mouse(chart, "Move", x, to);
+        Mouse(chart, "Up", x, target);
+        Wait(() => vendor.Placed.Any(p => p.PositionId == id));
+
+        var placed = Assert.Single(vendor.Placed, p => p.PositionId == id);
+        Assert.Equal(Side.Sell, placed.Side);
+        Assert.Equal(1, placed.Quantity);
+        Assert.Equal(symbol.RoundPriceToTickSize(chart.MainWindow.PointsConverter.GetDataY(target)), placed.Price, 2);
+        Assert.True(placed.Price > 100.5);
+    });
 }

@@ -101,7 +101,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         }
 
         /// <summary>A stop-loss or take-profit dragged out of the plate: a closing stop (SL) or limit (TP) order of the
-        /// position's quantity at the price let go, placed after the confirmation; an invalid level sends nothing.</summary>
+        /// position's quantity at the price let go, placed after the confirmation; an invalid level, or a connection without
+        /// such a closing order type, sends nothing.</summary>
         public override void ProcessMoveFinish()
         {
             var controller = tradingObjectController;
@@ -110,7 +111,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 reset = ResetModification;
                 cancel = CancelModification;
                 bool sl = controller.IsSlCaptureMouse;
-                if (controller.ErrorMode || !sl && !controller.IsTpCaptureMouse)
+                // an order type of the connection that may close a position (not an opening-only one)
+                var behavior = sl ? OrderTypeBehavior.Stop : OrderTypeBehavior.Limit;
+                var orderType = position.Connection?.BusinessObjects.OrderTypes.FirstOrDefault(t => t.Behavior == behavior && t.Usage != OrderTypeUsage.Order);
+                if (controller.ErrorMode || !sl && !controller.IsTpCaptureMouse || orderType == null)
                 {
                     ResetModification();
                     return;
@@ -118,8 +122,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 var symbol = position.Symbol;
                 double price = symbol.RoundPriceToTickSize(sl ? controller.CurrentSLPrice : controller.CurrentTPPrice);
-                var behavior = sl ? OrderTypeBehavior.Stop : OrderTypeBehavior.Limit;
-                var orderType = position.Connection?.BusinessObjects.OrderTypes.FirstOrDefault(t => t.Behavior == behavior && t.Usage.HasFlag(OrderTypeUsage.CloseOrder));
                 var current = orderParametersProvider?.CurrentPlaceOrderParameters(orderType);
                 orderParameters = new PlaceOrderRequestParameters
                 {
@@ -128,7 +130,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     PositionId = position.Id,
                     Quantity = position.Quantity,
                     Side = position.Side == Side.Buy ? Side.Sell : Side.Buy,
-                    OrderTypeId = orderType?.Id,
+                    OrderTypeId = orderType.Id,
                     Price = sl ? double.NaN : price,
                     TriggerPrice = sl ? price : double.NaN,
                     TimeInForce = current?.TimeInForce ?? TimeInForce.GTC,
