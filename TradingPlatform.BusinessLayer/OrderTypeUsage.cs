@@ -1,18 +1,22 @@
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>What an order type is used for: opening orders, closing a position (SL/TP), or both.</summary>
+/// <summary>
+/// What an order type is used for, as flags (callers test them with HasFlag): opening orders, closing a position
+/// (SL/TP), or both.
+/// </summary>
+[Flags]
 public enum OrderTypeUsage
 {
-    Order,
-    Position,
-    All,
+    Order = 1,
+    Position = 2,
+    All = Order | Position,
 
     // 046's order entry: close (reverse) orders, the order types of a new order
     CRT = CloseOrder,
     Default = Order,
     Regular = Order,
     /// <summary>Used only to close a position (e.g. a stop loss or take profit).</summary>
-    CloseOrder = 100,
+    CloseOrder = Position,
     TPnSL = Position,
     Trading = Order,
     CreateOrder = Order,

@@ -19,7 +19,7 @@ public partial class Symbol
         return false;
     }
 
-    /// <summary>The order types the symbol's connection allows.</summary>
+    /// <summary>The order types the symbol's connection allows for the usage (any of its flags).</summary>
     public IList<OrderType> GetAlowedOrderTypes(OrderTypeUsage usage)
-        => this.Connection?.OrderTypes.ToList() ?? new List<OrderType>();
+        => this.Connection?.OrderTypes.Where(t => (t.Usage & usage) != 0).ToList() ?? new List<OrderType>();
 }

@@ -111,9 +111,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 reset = ResetModification;
                 cancel = CancelModification;
                 bool sl = controller.IsSlCaptureMouse;
-                // an order type of the connection that may close a position (not an opening-only one)
+                // an order type of the connection that may close a position
                 var behavior = sl ? OrderTypeBehavior.Stop : OrderTypeBehavior.Limit;
-                var orderType = position.Connection?.BusinessObjects.OrderTypes.FirstOrDefault(t => t.Behavior == behavior && t.Usage != OrderTypeUsage.Order);
+                var orderType = position.Connection?.BusinessObjects.OrderTypes.FirstOrDefault(t => t.Behavior == behavior && t.Usage.HasFlag(OrderTypeUsage.CloseOrder));
                 if (controller.ErrorMode || !sl && !controller.IsTpCaptureMouse || orderType == null)
                 {
                     ResetModification();
