@@ -2,7 +2,10 @@
 //  - HTTP (HttpListener): POST /api/v1/token (login and password in, token and active subscriptions out),
 //    GET /ipf (instrument profiles filtered by TYPE, PRODUCT, SYMBOL, UNDERLYING, currentFutures, text),
 //    POST /schedule-view/per-calendar-day (per-day sessions of the asked schedules), GET /candledata (the held candles
-//    or trades of one symbol in a range, tab-separated and gzip-compressed, bearer token required);
+//    or trades of one symbol in a range, tab-separated and gzip-compressed, bearer token required),
+//    the equity screener (bearer token): GET /scan/equity/api/config (its instrument category and datapoints),
+//    POST /scan/equity/api/scanner/snapshot (the held instruments its symbol/type selectors and filters pass, with
+//    the asked datapoints' values);
 //  - the feed (TCP, stubs/DxFeed's line protocol): "AUTH\t<token>" -> "AUTH\tOK"/"AUTH\tFAIL", SUB/UNSUB of an event type
 //    and symbol, SNAPSHOT of a candle symbol's held candles; Publish* sends records to the subscribed connections.
 using System.Collections.Concurrent;
@@ -30,6 +33,8 @@ public sealed class DxFeedTestServer : IDisposable
     private readonly List<Trade> trades = new();
     private readonly Dictionary<string, string> users = new();
     private readonly HashSet<string> tokens = new();
+    private readonly List<(string Signature, string Name, string Type)> datapoints = new();
+    private readonly List<(string Symbol, string Type, Dictionary<string, string> Values)> instruments = new();
 
     public DxFeedTestServer()
     {
@@ -54,6 +59,8 @@ public sealed class DxFeedTestServer : IDisposable
     public string IpfUrl => HttpUrl + "/ipf";
     public string ScheduleUrl => HttpUrl + "/schedule-view/per-calendar-day";
     public string CandledataUrl => HttpUrl + "/candledata";
+    public string ScreenerConfigUrl => HttpUrl + "/scan/equity/api/config";
+    public string ScreenerSnapshotUrl => HttpUrl + "/scan/equity/api/scanner/snapshot";
 
     /// <summary>Subscriptions the token endpoint reports for its users.</summary>
     public string[] ActiveSubscriptions { get; set; } = { "NTV" };
@@ -84,6 +91,20 @@ public sealed class DxFeedTestServer : IDisposable
     {
         lock (trades)
             trades.Add(trade);
+    }
+
+    /// <summary>A datapoint the screener offers: its signature, name (the expression it is asked by) and type (number/string).</summary>
+    public void AddScreenerDatapoint(string signature, string name, string type)
+    {
+        lock (datapoints)
+            datapoints.Add((signature, name, type));
+    }
+
+    /// <summary>An instrument the screener scans (category UNDERLYING): its symbol, type and its values by datapoint expression.</summary>
+    public void AddScreenerInstrument(string symbol, string type, params (string Expr, string Value)[] values)
+    {
+        lock (instruments)
+            instruments.Add((symbol, type, values.ToDictionary(v => v.Expr, v => v.Value)));
     }
 
     /// <summary>Number of feed connections subscribed to the event type for the symbol.</summary>
@@ -135,6 +156,9 @@ public sealed class DxFeedTestServer : IDisposable
                 "/ipf" => Text(200, "text/plain", Ipf(request.Url.Query.TrimStart('?'))),
                 "/schedule-view/per-calendar-day" => Text(200, "application/json", Schedule(body)),
                 "/candledata" => Candledata(request),
+                "/scan/equity/api/config" or "/scan/equity/api/scanner/snapshot" when !Authorized(request) => Text(401, "text/plain", "unauthorized"),
+                "/scan/equity/api/config" => Text(200, "application/json", ScreenerConfig()),
+                "/scan/equity/api/scanner/snapshot" => ScreenerSnapshot(body),
                 _ => Text(404, "text/plain", "not found")
             };
             response.StatusCode = status;
@@ -246,13 +270,57 @@ public sealed class DxFeedTestServer : IDisposable
         return result.ToJsonString();
     }
 
-    private (int, string, byte[]) Candledata(HttpListenerRequest request)
+    private bool Authorized(HttpListenerRequest request)
     {
         var auth = request.Headers["Authorization"] ?? string.Empty;
-        bool known;
         lock (tokens)
-            known = auth.StartsWith("Bearer ") && tokens.Contains(auth[7..]);
-        if (!known)
+            return auth.StartsWith("Bearer ") && tokens.Contains(auth[7..]);
+    }
+
+    private string ScreenerConfig()
+    {
+        JsonArray types, points;
+        lock (instruments)
+            types = new JsonArray(instruments.Select(i => i.Type).Distinct().Select(t => (JsonNode)t).ToArray());
+        lock (datapoints)
+            points = new JsonArray(datapoints.Select(d => (JsonNode)new JsonObject
+                { ["instrumentCategory"] = "UNDERLYING", ["signature"] = d.Signature, ["name"] = d.Name, ["type"] = d.Type, ["parameters"] = new JsonArray() }).ToArray());
+        return new JsonObject { ["instrumentCategories"] = new JsonArray(new JsonObject { ["name"] = "UNDERLYING", ["types"] = types }), ["datapoints"] = points }.ToJsonString();
+    }
+
+    /// <summary>The instruments every selector lists and every filter passes (one of its alternatives holds, or none with
+    /// "not"), at most snapshotSize, each with the values of all asked datapoints.</summary>
+    private (int, string, byte[]) ScreenerSnapshot(string body)
+    {
+        var json = JsonNode.Parse(body);
+        var exprs = json["datapoints"].AsArray().Select(d => d["expr"].GetValue<string>()).ToArray();
+        var filters = json["filters"].AsArray().Select(f => (Datapoint: f["datapoint"].GetValue<int>(), Alternatives: f["alternatives"].AsArray())).ToList();
+        if (filters.Any(f => f.Datapoint >= exprs.Length || f.Alternatives.Any(a => a["predicate"] == null)))
+            return Text(400, "text/plain", "a filter without its datapoint or predicate");
+        var selectors = json["selectors"].AsArray().Select(s => (Select: s["select"].GetValue<string>(), Values: s["values"].AsArray().Select(v => v.GetValue<string>()).ToHashSet())).ToList();
+
+        static bool Holds(string value, JsonNode alternative)
+        {
+            var arg = alternative["args"].AsArray()[0].GetValue<string>();
+            var c = double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out var v) && double.TryParse(arg, NumberStyles.Float, CultureInfo.InvariantCulture, out var a)
+                ? v.CompareTo(a) : string.CompareOrdinal(value, arg);
+            var holds = alternative["predicate"].GetValue<string>() switch { "==" => c == 0, "<" => c < 0, "<=" => c <= 0, ">" => c > 0, ">=" => c >= 0, _ => false };
+            return holds != (alternative["not"]?.GetValue<bool>() ?? false);
+        }
+
+        var entries = new JsonArray();
+        lock (instruments)
+            foreach (var i in instruments.Where(i => selectors.All(s => s.Values.Contains(s.Select == "type" ? i.Type : i.Symbol)) &&
+                         filters.All(f => i.Values.TryGetValue(exprs[f.Datapoint], out var value) && f.Alternatives.Any(a => Holds(value, a))))
+                         .Take(json["options"]["snapshotSize"].GetValue<int>()))
+                entries.Add(new JsonObject { ["symbol"] = i.Symbol, ["outputs"] = new JsonArray(exprs.Select(e => (JsonNode)i.Values.GetValueOrDefault(e, "")).ToArray()) });
+        var names = new JsonArray(json["datapoints"].AsArray().Select(d => (JsonNode)(d["name"]?.GetValue<string>() ?? d["expr"].GetValue<string>())).ToArray());
+        return Text(200, "application/json", new JsonObject { ["outputNames"] = names, ["entries"] = entries }.ToJsonString());
+    }
+
+    private (int, string, byte[]) Candledata(HttpListenerRequest request)
+    {
+        if (!Authorized(request))
             return Text(401, "text/plain", "unauthorized");
 
         var q = request.QueryString;

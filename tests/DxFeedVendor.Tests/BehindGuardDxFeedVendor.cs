@@ -63,4 +63,5 @@ public sealed class BehindGuardDxFeedVendor : Vendor
     public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters) => inner.LoadHistory(requestParameters);
     public override void SubscribeSymbol(SubscribeQuotesParameters parameters) => inner.SubscribeSymbol(parameters);
     public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters) => inner.UnSubscribeSymbol(parameters);
+    public override void SendCustomRequest(RequestParameters parameters) => inner.SendCustomRequest(parameters);
 }

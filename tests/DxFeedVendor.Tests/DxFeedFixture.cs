@@ -35,6 +35,8 @@ public sealed class DxFeedFixture : IDisposable
         DxFeedRealVendor.IpfUrl = Server.IpfUrl;
         DxFeedClient.CandledataProdUrl = Server.CandledataUrl;
         DxFeedSymbolSessionsManager.REQUEST_URI = Server.ScheduleUrl;
+        DxFeedScreenerManager.GET_OPERANDS_PRODUCTION_ENDPOINT = Server.ScreenerConfigUrl;
+        DxFeedScreenerManager.GET_FILTERED_SNAPSHOT_PRODUCTION_ENDPOINT = Server.ScreenerSnapshotUrl;
 
         Core.Instance.Initialize();
         Connection = BehindGuardDxFeedVendor.CreateConnection(Server.TokenUrl, Server.FeedAddress, Login, Password);

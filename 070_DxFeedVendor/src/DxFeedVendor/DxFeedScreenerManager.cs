@@ -37,9 +37,9 @@ namespace DxFeedVendor
         private const string BY_TIME_PERIOD_DESCRIPTION = "By time period";
 
         private const string GET_OPERANDS_DEVELOPMENT_ENDPOINT = "https://rosso.dxfeed.com/scan/equity/api/config";
-        private const string GET_OPERANDS_PRODUCTION_ENDPOINT = "https://valpolicella.dxfeed.com/scan/equity/api/config";
+        internal static string GET_OPERANDS_PRODUCTION_ENDPOINT = "https://valpolicella.dxfeed.com/scan/equity/api/config";
         private const string GET_FILTERED_SNAPSHOT_DEVELOPMENT_ENDPOINT = "https://rosso.dxfeed.com/scan/equity/api/scanner/snapshot";
-        private const string GET_FILTERED_SNAPSHOT_PRODUCTION_ENDPOINT = "https://valpolicella.dxfeed.com/scan/equity/api/scanner/snapshot";
+        internal static string GET_FILTERED_SNAPSHOT_PRODUCTION_ENDPOINT = "https://valpolicella.dxfeed.com/scan/equity/api/scanner/snapshot";
 
         /// <summary>
         /// Default snapshot size used when callers do not pass their own limit.

@@ -39,7 +39,7 @@ namespace ScreenerPanel.Models
                                                  .FirstOrDefault(o => o.Name.Contains(DEFAULT_LEFT_OPERAND_NAME, StringComparison.InvariantCulture));
                 // Fallback when no last-price operand exists: the first number operand that may
                 // stand on the left.
-                defaultOperand ??= expressionDataProvider.AvaliableExpressionOperands.FirstOrDefault(o => o.DataType == ExpressionOperandDataType.Double && o.OperandSide != ExpressionOperandSide.Right);
+                defaultOperand ??= expressionDataProvider.AvaliableExpressionOperands.FirstOrDefault(o => o.DataType == ExpressionOperandDataType.Number && o.OperandSide != ExpressionOperandSide.Right);
                 if (defaultOperand != null)
                 {
                     expression.LeftOperand = defaultOperand.Clone() as IExpressionOperand;

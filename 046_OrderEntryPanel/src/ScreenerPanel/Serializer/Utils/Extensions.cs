@@ -37,6 +37,7 @@ namespace ScreenerPanel.Serializer.Utils
                 QScreenerOperandValueType.Indicator => ExpressionOperandDataType.Indicator,
                 QScreenerOperandValueType.Number => ExpressionOperandDataType.Number,
                 QScreenerOperandValueType.Boolean => ExpressionOperandDataType.Boolean,
+                QScreenerOperandValueType.String => ExpressionOperandDataType.String,
                 _ => throw new ArgumentException($"Unsuppored operand data type - ({type})"),
             };
         }
@@ -373,7 +374,7 @@ namespace ScreenerPanel.Serializer.Utils
             return condition switch
             {
                 ExpressionOperandCondition.Less => QScreenerExpressionCondition.Less,
-                ExpressionOperandCondition.Higher => QScreenerExpressionCondition.Higher,
+                ExpressionOperandCondition.Higher => QScreenerExpressionCondition.Greater,
                 ExpressionOperandCondition.GreaterOrEqual => QScreenerExpressionCondition.GreaterOrEqual,
                 ExpressionOperandCondition.LessOrEqual => QScreenerExpressionCondition.LessOrEqual,
                 ExpressionOperandCondition.CrossAbove => QScreenerExpressionCondition.CrossAbove,
