@@ -34,4 +34,7 @@ public enum AdditionalInfoItemFormatingType
     // 022's futures account items: a count of orders or positions, a price-like amount
     Count = Double,
     Price = Double,
+    // 022's account items: text shown as it is; an amount in the asset the item names
+    OnlyString = None,
+    Asset = AssetAmount,
 }

@@ -13,5 +13,5 @@ public partial class AssetFormattingDescription
     }
 
     /// <summary>Whether a zero amount is shown as a number.</summary>
-    public bool AllowFormatDefaultValue { get; }
+    public bool AllowFormatDefaultValue { get; init; }
 }

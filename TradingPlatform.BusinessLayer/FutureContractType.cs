@@ -33,4 +33,5 @@ public enum FutureContractType
     // names 035's QUAREVIA vendor uses
     Active = Definite,
     Quarterly = 700, // the POC line's quarterly contracts (h/chartD)
+    Futures = Definite, // 022's COIN-M dated contracts
 }

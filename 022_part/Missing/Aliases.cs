@@ -17,3 +17,12 @@ global using BinanceOrderFactory = 낗.낗낤;
 global using BinanceAccountWorker = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
 global using PnlCalculationFormula = 낙.낙넃;
 global using PnlCalculationPrice = 낙.낙냔;
+// 022 COIN-M and margin: the sub-vendors, stream processor and workers the builders 낗남 and 낗낺 name, under their hidden names.
+global using 낗냘 = 낗.MarginMarketDataVendor;
+global using 낗낟 = BinanceVendor.StreamProviders.UserDataStreams.MarginUserDataStream;
+global using 낗날 = BinanceVendor.Vendors.BinanceMarginVendor;
+global using 낗난 = BinanceVendor.Margin.MarginAccountMessageFactory;
+global using 낗너 = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
+global using BinanceTradingVendorBase = 낗.낗낭;
+global using AccountMessageFactory = 낙.AccountFactoryWorker;
+global using AccountMessageContext = 낙.낙낱;

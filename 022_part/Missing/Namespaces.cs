@@ -5,3 +5,4 @@ namespace BinanceVendor.Models { }
 namespace BinanceVendor.Properties { }
 namespace 낙.낭낭 { }
 namespace 낒낳낒 { }
+namespace BinanceVendor.Accounts { }

@@ -31,4 +31,12 @@ internal static class 낙냽
     /// <summary>Whether the order lives until its expiration time (good till date).</summary>
     public static bool 낒(IList<SettingItem> additionalParameters)
         => additionalParameters?.GetValueOrDefault(false, "{낙냽.낒}") ?? false;
+
+    // 022 margin: the margin order's options, under the setting names the margin balance calculator tells them by.
+
+    /// <summary>The margin type (cross or isolated).</summary>
+    public static string 냯(IList<SettingItem> additionalParameters) => additionalParameters?.GetValueOrDefault<string>(null, a.co.낒냍());
+
+    /// <summary>The side effect (borrow or repay with the order).</summary>
+    public static string 냶(IList<SettingItem> additionalParameters) => additionalParameters?.GetValueOrDefault<string>(null, a.co.낒낖());
 }

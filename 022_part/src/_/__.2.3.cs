@@ -116,7 +116,7 @@ namespace 낗
             this.낒냺냁 = new 낗낷(this.낒냺냻)
             {
                 AccountWorker = new 낗난(),
-                CloseOrderWorker = new 낙.낙냢(this.낒냺냻),
+                CloseOrderWorker = new 낙냢(this.낒냺냻),
             };
 
             return this;
@@ -174,6 +174,7 @@ namespace 낗
             var benifit = new BinanceMaxBorrowableProvider(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺냻.ConnectionCancellation);
             (this.낒냺냁 as 낗낷)?.낿(benifit);
 
+#if BINANCE_HISTORY_LOADER
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {
                 // Every symbol and account pair gets a new calculator, but they all share the
@@ -216,6 +217,7 @@ namespace 낗
                 return task;
             };
 
+#endif
             this.낒냺낫 = new 낗날(this.낒냺낾)
             {
                 ApiClient = this.낒냺냝,
@@ -223,9 +225,11 @@ namespace 낗
                 Factory = this.낒냺냁,
                 SymbolVendor = this.낒냺낔,
                 MaxBorrowableProvider = benifit,
+#if BINANCE_HISTORY_LOADER
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
                 AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
                 AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
+#endif
                 AccountStreamProcessor = this.낒냺냱
             };
 

@@ -68,7 +68,7 @@ internal class 낗냄(낙낱 context) : 낗낤(context)
 
         // Quantity is amount times contract size over price, taken as absolute, so short positions
         // come out positive; for example 10 contracts of size 100 at price 50 give 20.
-        return Math.Abs(position.Amount.Value * (decimal)symbol.ContractSize / price);
+        return Math.Abs((decimal)position.Amount.Value * (decimal)symbol.ContractSize / price);
     }
 
     private protected override string 넌(BinanceSymbol symbol)

@@ -91,10 +91,10 @@ namespace 낗
 
         public override 낙.낙냛 넌()
         {
-            // Both stream managers get the same limits: at most 10 connections, 50 subscriptions
-            // per connection and 200 requests per second.
-            this.낒냺낡 = new StreamConnectionManagerLimits(connectionsLimit: 10, subscribesPerConnectionLimit: 50, requestsPerSecondLimit: 200);
-            this.낒냺낲 = new StreamConnectionManagerLimits(connectionsLimit: 10, subscribesPerConnectionLimit: 50, requestsPerSecondLimit: 200);
+            // Both stream managers get the same limits: 50 subscriptions per connection and 200
+            // requests per second (the stream manager sets no cap on connections).
+            this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
+            this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
 
             return this;
         }
@@ -160,10 +160,15 @@ namespace 낗
             // factory behaviour stays the same.
             this.낒냺냁 = new 낗냄(this.낒냺냻)
             {
+#if BINANCE_PORTFOLIO_MARGIN
                 AccountWorker = this.낒냺낵.IsPortfolioMargin ?
                     (IBinanceFactoryWorker<낙.낙낱, MessageAccount>)new 낗냣() :
                     new 낗너(),
-                CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new 낗냭(this.낒냺냻) : new 낙.낙냢(this.낒냺냻),
+                CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new 낗냭(this.낒냺냻) : new 낙냢(this.낒냺냻),
+#else
+                AccountWorker = new 낗너(),
+                CloseOrderWorker = new 낙냢(this.낒냺냻),
+#endif
             };
 
             return this;
@@ -210,6 +215,7 @@ namespace 낗
             if (this.낒냺낵.ConnectionType != a.co.냡())
                 return this;
 
+#if BINANCE_HISTORY_LOADER
             // Account history is never requested from more than 180 days before now. For example,
             // a start time of 0 is raised to now minus 15,552,000,000 ms.
             long reserveHistoryTimeMs = (long)TimeSpan.FromDays(180).TotalMilliseconds;
@@ -264,6 +270,7 @@ namespace 낗
                 return task;
             };
 
+#endif
             this.낒냺낫 = new 낗냼(this.낒냺낾)
             {
                 ApiClient = this.낒냺냝,
@@ -271,9 +278,11 @@ namespace 낗
                 Factory = this.낒냺냁,
                 SymbolVendor = this.낒냺낔,
                 AccountCalculator = new 낗낙(this.낒냺냻),
+#if BINANCE_HISTORY_LOADER
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
                 AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
                 AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
+#endif
                 AccountStreamProcessor = this.낒냺냱
             };
 

@@ -60,9 +60,6 @@ namespace 낗
         /// </summary>
         public static 낙냛 낿(string connectionName, IList<TradingPlatform.BusinessLayer.SettingItem> settings)
         {
-            // 022: the COIN-M and margin builders stand on bases and sub-vendors absent from the sources and are not in
-            // this build; their connections get no builder (Connect is refused for them). USDT-M (낗냖) is in.
-#if BINANCE_DERIVATIVES_BUILDERS
             if (connectionName.Contains(a.co.낛()))
             {
                 return new 낗남(settings)
@@ -71,7 +68,6 @@ namespace 낗
                 };
             }
 
-#endif
             if (connectionName.Contains(a.co.낫()))
             {
                 return new 낗냖(settings)
@@ -80,7 +76,6 @@ namespace 낗
                 };
             }
 
-#if BINANCE_DERIVATIVES_BUILDERS
             if (connectionName.Contains(a.co.냩()))
             {
                 return new 낗낺(settings)
@@ -89,7 +84,6 @@ namespace 낗
                 };
             }
 
-#endif
             if (connectionName.Contains(a.co.냠()))
             {
                 return new 낗낚(settings)

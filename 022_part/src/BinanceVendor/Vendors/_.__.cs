@@ -92,7 +92,7 @@ namespace BinanceVendor.Vendors
                 return ConnectionResult.CreateCancelled(CodeLangExternalMarketVendor.cLoadCancelledByUserTemplatePlaceholder);
             }
 
-            Context.Cache.IsolatedMarginSymbols = allIsolatedMarginSymbols.ToDictionary(x => x.Name, x => x);
+            Context.Cache.IsolatedMarginSymbols = allIsolatedMarginSymbols.ToDictionary(x => x.Symbol, x => x);
 
             GetListenTokens(progress, out error, cancellationToken);
 
@@ -167,7 +167,7 @@ namespace BinanceVendor.Vendors
 
                 progress?.Report(CodeLang.cConnectionToStream);
 
-                Connect(streamMetadatas.ToArray(), () => streamConnectedLocker.Set());
+                낿(streamMetadatas.ToArray(), () => streamConnectedLocker.Set());
 
                 // Blocks until the stream connect callback fires or the token is cancelled. If
                 // cancelled, Wait throws OperationCanceledException instead of returning.
@@ -183,15 +183,16 @@ namespace BinanceVendor.Vendors
             // 23 hours and their streams reconnected.
             ActionRepeater.BeginRepeat(Repeater_LoadIsolatedAccountInformation_Callback, TimeSpan.FromSeconds(10));
             ActionRepeater.BeginRepeat(Repeater_LoadListenTokens_Callback, TimeSpan.FromHours(23));
+            ActionRepeater.BeginRepeat(Repeater_LoadAccountInformation_Callback, TimeSpan.FromSeconds(10));
         }
 
         #region Override methods
 
-        private protected override IList<BinanceOrder> GetCurrentOpenOrders(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
+        private protected override IList<BinanceOrder> 낿(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
         {
             // The base spot/cross orders are fetched first. Isolated orders for each pair are then
             // appended with the isolated flag set.
-            var currentOpenOrders = base.GetCurrentOpenOrders(priority, token, out error)?.ToList();
+            var currentOpenOrders = base.낿(priority, token, out error)?.ToList();
 
             if (error != null)
             {
@@ -227,6 +228,7 @@ namespace BinanceVendor.Vendors
             return currentOpenOrders;
         }
 
+#if BINANCE_ACCOUNT_OPERATIONS
         public override IList<MessageAccountOperation> GetAccountOperations(CancellationToken token)
         {
             var result = base.GetAccountOperations(token);
@@ -871,19 +873,20 @@ namespace BinanceVendor.Vendors
             PushMessage(MessageDealTicket.CreateInfoDealTicket(CodeLang.cRepay, CodeLangExternalMarketVendor.cRepaidAmountTemplatePlaceholder + amount.RoundToSignificant(asset, -8)));
         }
 
-        private protected override void CancelOrders(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
+#endif
+        private protected override void 낿(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
         {
             // The order ids are not split by mode. A cancel is sent as non-isolated if any cached
             // order is non-isolated, and again as isolated if any is isolated, so one call may hit
             // both endpoints.
             if (Context.Cache.Orders.Values.Any(x => x.IsIsolated != true))
             {
-                base.CancelOrders(symbol, orderIds, false, token);
+                base.낿(symbol, orderIds, false, token);
             }
 
             if (Context.Cache.Orders.Values.Any(x => x.IsIsolated == true))
             {
-                base.CancelOrders(symbol, orderIds, true, token);
+                base.낿(symbol, orderIds, true, token);
             }
         }
 
@@ -914,7 +917,7 @@ namespace BinanceVendor.Vendors
             Core.Instance.Loggers.Log(error.ToString(), LoggingLevel.Trading);
         }
 
-        private protected override void Repeater_LoadAccountInformation_Callback(CancellationToken token)
+        private void Repeater_LoadAccountInformation_Callback(CancellationToken token)
         {
             ApiClient.GetAccountInformationAsync(BinanceRequestPriority.Default, token)
                 .ContinueWith(task =>
@@ -934,10 +937,6 @@ namespace BinanceVendor.Vendors
                     }
                     catch
                     { }
-                    finally
-                    {
-                        base.Repeater_LoadAccountInformation_Callback(token);
-                    }
                 }, token);
         }
 
@@ -957,7 +956,7 @@ namespace BinanceVendor.Vendors
 
             if (listenToken != null)
             {
-                this.Connect(new[]
+                this.낿(new[]
                 {
                     new StreamMetadata
                     {
@@ -990,14 +989,14 @@ namespace BinanceVendor.Vendors
             }
         }
 
-        private protected override void HandleMarketStreamMessage(StreamMetadata stream, object message)
+        private protected override void 낿(StreamMetadata stream, object message)
         {
             if (message is BinanceExecution execution)
             {
                 execution.IsIsolated = listenTokensBySymbol.Values.Any(x => x.Token == stream.Name);
             }
 
-            base.HandleMarketStreamMessage(stream, message);
+            base.낿(stream, message);
         }
 
         private void LoadIsolatedMarginAccountInformationCallback(Task<BinanceResponse<BinanceIsolatedMarginAccountInformation>> task)
