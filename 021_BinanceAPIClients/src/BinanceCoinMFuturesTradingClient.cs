@@ -67,13 +67,16 @@ public class BinanceCoinMFuturesTradingClient : BinanceClient, IBinanceTradingCl
             cancellation);
     }
 
+    /// <summary>The USDT-M host the rebate lookup goes to; a run can point it at another server.</summary>
+    public static string RebatesEndpoint { get; set; } = "https://fapi.binance.com";
+
     public Task<BinanceResponse<BinanceUserRebatesInfo>> GetUserRebatesInfoAsync(string brokerId, BinanceRequestPriority priority, CancellationToken cancellation)
     {
         // Sends the request to the USDT-M base URL with a USDT-M API interface instead of the
         // cached coin-M TradingApi. A new API instance is built on every call, yet the request is
         // still counted under the CoinFutures limit key.
         return Limiter.ApiCall(
-            () => this.CreateTradingApi<IBinanceUsdtMFuturesTradingApi>(Logger, Config.ApiKey, Config.SecretKey, "https://fapi.binance.com", Config.SerializerSettings)
+            () => this.CreateTradingApi<IBinanceUsdtMFuturesTradingApi>(Logger, Config.ApiKey, Config.SecretKey, RebatesEndpoint, Config.SerializerSettings)
                 .GetUserRebatesInfoAsync(new BinanceUserRebatesInfoQueryParams
                 {
                     ApiAgentCode = null,

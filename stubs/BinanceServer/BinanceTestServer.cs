@@ -107,6 +107,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
 
         MapUsdtFutures();
         MapUsdtFuturesTrading();
+        MapCoinFutures();
 
         // ---- WebSockets ----
         app.Map("/stream", (Func<HttpContext, Task>)(ctx => WebSocketSession(ctx, MarketStreamRequest)));
@@ -120,7 +121,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         app.MapMethods(path, [method], async (HttpContext ctx) =>
         {
             Requests.Enqueue($"{method} {path}");
-            var used = AddWeight(path is "/api/v3/depth" or "/fapi/v1/depth" ? DepthWeight(ctx) : weight);
+            var used = AddWeight(path is "/api/v3/depth" or "/fapi/v1/depth" or "/dapi/v1/depth" ? DepthWeight(ctx) : weight);
             ctx.Response.Headers[WeightHeader] = used.ToString();
 
             int status = 200;

@@ -32,7 +32,7 @@ public sealed partial class BinanceTestServer
         Rest("GET", "/fapi/v1/ticker/price", 2, _ => new JsonArray(UsdtFuturesSymbols.Select(s => (JsonNode)new JsonObject { ["symbol"] = s.Symbol, ["price"] = D(s.Mid), ["time"] = Now }).ToArray()));
         Rest("GET", "/fapi/v1/ticker/bookTicker", 2, _ => new JsonArray(UsdtFuturesSymbols.Select(s => BookTicker(s)).ToArray()));
         Rest("GET", "/fapi/v1/premiumIndex", 1, _ => new JsonArray(UsdtFuturesSymbols.Select(s => PremiumIndex(s)).ToArray()));
-        Rest("GET", "/fapi/v1/fundingRate", 1, ctx => FundingRates(ctx));
+        Rest("GET", "/fapi/v1/fundingRate", 1, ctx => FundingRates(ctx, UsdtFuturesSymbol));
         Rest("GET", "/futures/data/openInterestHist", 1, ctx => OpenInterestHistory(ctx));
     }
 
@@ -85,9 +85,9 @@ public sealed partial class BinanceTestServer
     }
 
     /// <summary>The funding settlements (every 8 hours) of the range, oldest first, at most limit.</summary>
-    private JsonNode FundingRates(HttpContext ctx)
+    private JsonNode FundingRates(HttpContext ctx, Func<string, SymbolInfo> contract)
     {
-        var s = UsdtFuturesSymbol(ctx.Request.Query["symbol"]);
+        var s = contract(ctx.Request.Query["symbol"]);
         var end = long.TryParse(ctx.Request.Query["endTime"], out var en) ? en : Now;
         var limit = int.TryParse(ctx.Request.Query["limit"], out var l) ? Math.Clamp(l, 1, 1000) : 100;
         var start = long.TryParse(ctx.Request.Query["startTime"], out var st) ? st : end - limit * FundingIntervalMs;

@@ -26,6 +26,11 @@ namespace 낗
     /// </summary>
     class 낗남 : 낗냖
     {
+        /// <summary>The live COIN-M endpoints (hidden strings); a run can point the connection at another server here.</summary>
+        internal static new string RestEndpoint { get; set; } = a.co.냎냘();
+
+        internal static new string WssEndpoint { get; set; } = a.co.냎낳();
+
         public 낗남(IList<SettingItem> settings) : base(settings)
         {
         }
@@ -62,10 +67,10 @@ namespace 낗
                 // endpoints.
                 var isTestnet = this.낒냺넊.GetValueOrDefault<bool>(false, a.co.넑(), a.co.낳());
 
-                this.낒냺낵.BaseMarketDataRestEndpoint = isTestnet ? a.co.냎냈() : a.co.냎냘();
-                this.낒냺낵.BaseTradingRestEndpoint = isTestnet ? a.co.냎냈() : a.co.냎냘();
-                this.낒냺낵.BaseMarketDataWssEndpoint = isTestnet ? a.co.냎낛() : a.co.냎낳();
-                this.낒냺낵.BaseTradingWssEndpoint = isTestnet ? a.co.냎낛() : a.co.냎낳();
+                this.낒냺낵.BaseMarketDataRestEndpoint = isTestnet ? a.co.냎냈() : RestEndpoint;
+                this.낒냺낵.BaseTradingRestEndpoint = isTestnet ? a.co.냎냈() : RestEndpoint;
+                this.낒냺낵.BaseMarketDataWssEndpoint = isTestnet ? a.co.냎낛() : WssEndpoint;
+                this.낒냺낵.BaseTradingWssEndpoint = isTestnet ? a.co.냎낛() : WssEndpoint;
             }
 
             return this;
