@@ -52,11 +52,14 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    /// <summary>Market data and trading share the spot rule, each with its own budget.</summary>
+    /// <summary>
+    /// Market data and trading share the spot and margin (/sapi) rules, each with its own budget: the margin builder 낗낺
+    /// takes its limiters from here.
+    /// </summary>
     public override 낙.낙냛 낰()
     {
-        this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot);
-        this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot);
+        this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
+        this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
 
         return this;
     }

@@ -108,6 +108,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         MapUsdtFutures();
         MapUsdtFuturesTrading();
         MapCoinFutures();
+        MapMargin();
 
         // ---- WebSockets ----
         app.Map("/stream", (Func<HttpContext, Task>)(ctx => WebSocketSession(ctx, MarketStreamRequest)));
@@ -553,6 +554,18 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
                     yield return new JsonObject { ["subscriptionId"] = 0, ["event"] = ExecutionReport(order) };
                 break;
 
+            case "userDataStream.subscribe.listenToken":
+                // a margin account's stream: the listen token names the account
+                if (TradingState.Get(p, "listenToken") is not { } token || !listenTokens.TryGetValue(token, out var owner))
+                {
+                    yield return Fail(400, -1125, "This listenToken does not exist.");
+                    yield break;
+                }
+                session.Account = owner;
+                yield return new JsonObject { ["id"] = id, ["status"] = 200, ["result"] = new JsonObject { ["subscriptionId"] = 0 } };
+                break;
+
+            case "userDataStream.unsubscribe.listenToken":
             case "userDataStream.unsubscribe.signature":
                 session.Account = null;
                 yield return new JsonObject { ["id"] = id, ["status"] = 200, ["result"] = new JsonObject() };

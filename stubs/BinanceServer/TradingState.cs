@@ -21,7 +21,7 @@ public sealed class ServerOrder
     public long UpdateTime { get; set; }
     /// <summary>True for a conditional (strategy) order of the portfolio-margin routes.</summary>
     public bool IsConditional { get; init; }
-    /// <summary>Which order book of the account holds it: "spot", "cm".</summary>
+    /// <summary>Which order book of the account holds it: "spot", "margin" (settled as spot), "cm", "um", "dapi".</summary>
     public string Market { get; init; }
 }
 
@@ -85,7 +85,7 @@ public sealed class TradingState
         if (type == null)
             throw new ApiError(400, -1102, $"Mandatory parameter '{(conditional ? "strategyType" : "type")}' was not sent, was empty/null, or malformed.");
         var plain = type is "LIMIT" or "MARKET";
-        if (conditional == plain || (marketName == "spot" && !plain))
+        if (conditional == plain || (marketName is "spot" or "margin" && !plain))
             throw new ApiError(400, -1116, "Invalid orderType.");
         var quantity = Dec(p, "quantity") ?? throw new ApiError(400, -1102, "Mandatory parameter 'quantity' was not sent, was empty/null, or malformed.");
         var price = Dec(p, "price");
@@ -119,7 +119,7 @@ public sealed class TradingState
             {
                 var best = side == "BUY" ? market.BestAsk(s) : market.BestBid(s);
                 var crosses = type == "MARKET" || (side == "BUY" ? price >= best : price <= best);
-                if (marketName == "spot")
+                if (marketName is "spot" or "margin")
                     Settle(account, s, order, crosses, best);
                 else if (crosses)
                     Fill(order, best);
@@ -144,7 +144,7 @@ public sealed class TradingState
 
             order.Status = "CANCELED";
             order.UpdateTime = now;
-            if (marketName == "spot")
+            if (marketName is "spot" or "margin")
                 Unlock(account, s, order);
             return order;
         }

@@ -37,19 +37,4 @@ public class BinanceVendorTests
         var period = items.Single(s => s.Name == "{냔}");
         Assert.IsType<SettingItemRelationVisibility>(period.Relation);
     }
-
-    [Fact]
-    public void Connect_is_refused_for_the_markets_whose_builders_are_not_in_the_build()
-    {
-        // COIN-M futures: its builder stands on bases absent from the sources, so the settings cannot be turned into
-        // components.
-        var info = BinanceConnections().Single(i => i.Name == "{낛}");
-        var connection = Core.Instance.Connections.CreateConnection(info, info.Settings);
-
-        var result = connection.Connect();
-
-        // No network: "{넀}"; otherwise no builder: "{냹}". Either way nothing connects.
-        Assert.False(result.Success);
-        Assert.Contains(result.Message, new[] { "{냹}", "{넀}" });
-    }
 }

@@ -1,0 +1,78 @@
+// Stands in for the exchange's cross margin REST API (/sapi/v1/margin, signed) for tests: the cross margin pairs, the
+// margin account (its assets as the account's balances, nothing borrowed), an empty isolated margin account, listen
+// tokens (their streams subscribed on the WebSocket API), and margin orders settled against the balances as spot orders
+// are. On 127.0.0.1 (the server's own listener).
+using System.Collections.Concurrent;
+using System.Text.Json.Nodes;
+using static BinanceServer.MarketState;
+
+namespace BinanceServer;
+
+public sealed partial class BinanceTestServer
+{
+    private const string MarginMarket = "margin";
+    private readonly ConcurrentDictionary<string, Account> listenTokens = new(StringComparer.Ordinal);
+
+    /// <summary>The symbols tradable on cross margin.</summary>
+    public HashSet<string> CrossMarginPairs { get; } = new(StringComparer.Ordinal) { "BTCUSDT" };
+
+    private void MapMargin()
+    {
+        Rest("GET", "/sapi/v1/margin/allPairs", 1, _ => new JsonArray(Market.Symbols.Values.Where(s => CrossMarginPairs.Contains(s.Symbol)).Select(s => (JsonNode)new JsonObject
+        {
+            ["id"] = s.Symbol.GetHashCode() & 0xffff, ["symbol"] = s.Symbol, ["base"] = s.BaseAsset, ["quote"] = s.QuoteAsset,
+            ["isMarginTrade"] = true, ["isBuyAllowed"] = true, ["isSellAllowed"] = true,
+        }).ToArray()));
+        Rest("GET", "/sapi/v1/margin/account", 10, ctx => Signed(ctx, (a, _) => MarginAccount(a)));
+        Rest("GET", "/sapi/v1/margin/isolated/account", 10, ctx => Signed(ctx, (_, _) => new JsonObject
+        {
+            ["assets"] = new JsonArray(), ["totalAssetOfBtc"] = "0", ["totalLiabilityOfBtc"] = "0", ["totalNetAssetOfBtc"] = "0",
+        }));
+        Rest("GET", "/sapi/v1/margin/isolated/allPairs", 10, ctx => Signed(ctx, (_, _) => new JsonArray()));
+        Rest("POST", "/sapi/v1/userListenToken", 1, ctx => ApiKeyed(ctx, a =>
+        {
+            var token = Convert.ToHexString(Guid.NewGuid().ToByteArray()).ToLowerInvariant();
+            listenTokens[token] = a;
+            return new JsonObject { ["token"] = token, ["expirationTime"] = Now + 24 * 3_600_000L };
+        }));
+        Rest("GET", "/sapi/v1/margin/openOrders", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, MarginMarket, false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)MarginOrder(o)).ToArray())));
+        Rest("GET", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.QueryOrder(a, MarginMarket, p))));
+        Rest("POST", "/sapi/v1/margin/order", 6, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.NewOrder(a, MarginMarket, p, Now, false))));
+        Rest("DELETE", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.CancelOrder(a, MarginMarket, p, Now, false))));
+    }
+
+    private static JsonObject MarginOrder(ServerOrder o)
+    {
+        var order = SpotOrder(o);
+        order["isIsolated"] = false;
+        return order;
+    }
+
+    /// <summary>The assets' value in BTC at the mids (BTC itself, or through the asset's BTC or USDT pair).</summary>
+    private decimal InBtc(string asset, decimal amount)
+    {
+        if (asset == "BTC")
+            return amount;
+        if (Market.Symbols.TryGetValue(asset + "BTC", out var direct))
+            return amount * direct.Mid;
+        return Market.Symbols.TryGetValue("BTC" + asset, out var inverse) ? amount / inverse.Mid : 0;
+    }
+
+    private JsonNode MarginAccount(Account a)
+    {
+        lock (Trading.Lock)
+        {
+            var total = a.Balances.Sum(b => InBtc(b.Key, b.Value.Free + b.Value.Locked));
+            return new JsonObject
+            {
+                ["borrowEnabled"] = true, ["tradeEnabled"] = true, ["transferEnabled"] = true, ["marginLevel"] = "999",
+                ["totalAssetOfBtc"] = D(total), ["totalLiabilityOfBtc"] = "0", ["totalNetAssetOfBtc"] = D(total),
+                ["userAssets"] = new JsonArray(a.Balances.Select(b => (JsonNode)new JsonObject
+                {
+                    ["asset"] = b.Key, ["free"] = D(b.Value.Free), ["locked"] = D(b.Value.Locked), ["borrowed"] = "0", ["interest"] = "0",
+                    ["netAsset"] = D(b.Value.Free + b.Value.Locked),
+                }).ToArray()),
+            };
+        }
+    }
+}

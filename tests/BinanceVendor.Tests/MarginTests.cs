@@ -1,0 +1,117 @@
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace BinanceVendor.Tests;
+
+/// <summary>
+/// The margin profile ("{냩}", on the spot builder's endpoints, so on the spot collection's replacement exchange): its
+/// market data connection lists the cross margin pairs; as a trading connection (connection type "{냡}", with keys) its
+/// margin account holds 10000 USDT and 1 BTC, its stream subscribed with a listen token.
+/// </summary>
+[Collection(SpotCollection.Name)]
+public sealed class MarginTests
+{
+    private const string Profile = "{냩}", ApiKey = "margin-trader", SecretKey = "margin-trader-secret";
+    private static readonly object Gate = new();
+    private static Connection marketData, trading;
+
+    private readonly SpotFixture fixture;
+
+    public MarginTests(SpotFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    private Connection Connect(IList<SettingItem> settings)
+    {
+        var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == Profile);
+        var connection = Core.Instance.Connections.CreateConnection(info, settings ?? info.Settings);
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message + " | " + string.Join(", ", fixture.Server.Requests.TakeLast(6)));
+        return connection;
+    }
+
+    private Connection Trading()
+    {
+        lock (Gate)
+        {
+            if (trading != null)
+                return trading;
+
+            fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
+            낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress;
+            var tradingItem = new SelectItem("{냡}", "{냡}");
+            return trading = Connect(new List<SettingItem>
+            {
+                new SettingItemGroup("{냧}", new List<SettingItem>
+                {
+                    new SettingItemRadioLocalized(Vendor.CONNECTION, tradingItem, new List<SelectItem> { new("{냤}", "{냤}"), tradingItem }, 0),
+                    new SettingItemString("{넌냉}", ApiKey, 0),
+                    new SettingItemPassword("{넌넆}", new PasswordHolder(SecretKey, false, null), 0),
+                }, 0),
+            });
+        }
+    }
+
+    // Only symbols on cross margin (or isolated margin) are listed: ETHUSDT and the COIN-M contract are not.
+    [Fact]
+    public void Connects_and_lists_the_cross_margin_pairs()
+    {
+        lock (Gate)
+            marketData ??= Connect(null);
+
+        Assert.Equal(new[] { "BTCUSDT" }, marketData.BusinessObjects.Symbols.Where(s => s.ConnectionId == marketData.Id).Select(s => s.Id).ToArray());
+        Assert.Contains("GET /sapi/v1/margin/allPairs", fixture.Server.Requests);
+    }
+
+    [Fact]
+    public void Lists_the_margin_account_on_its_listen_token_stream()
+    {
+        var connection = Trading();
+
+        var account = Assert.Single(connection.BusinessObjects.Accounts);
+        Assert.Contains(account.AdditionalInfo, i => i.Id == "{MarginAccountMarkerId}");
+        Assert.Contains("GET /sapi/v1/margin/account", fixture.Server.Requests);
+        Assert.Contains("GET /sapi/v1/margin/isolated/account", fixture.Server.Requests);
+        Assert.Contains("POST /sapi/v1/userListenToken", fixture.Server.Requests);
+    }
+
+    [Fact]
+    public void Places_and_cancels_a_margin_limit_order()
+    {
+        var connection = Trading();
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+            OrderTypeId = OrderType.Limit, Price = 29000, Quantity = 0.1, TimeInForce = TimeInForce.GTC,
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        SpotFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) != null, "the order");
+        var order = Core.Instance.GetOrderById(placed.OrderId, connection.Id);
+        fixture.Server.Trading.TryGetAccount(ApiKey, out var account);
+        Assert.Single(fixture.Server.Trading.OpenOrders(account, "margin", false, "BTCUSDT"));
+
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        SpotFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) == null, "the order to leave");
+        Assert.Empty(fixture.Server.Trading.OpenOrders(account, "margin", false, "BTCUSDT"));
+        Assert.Contains("DELETE /sapi/v1/margin/order", fixture.Server.Requests);
+    }
+
+    // A buy of 1 BTC at 29000 needs more USDT than the margin account holds (nothing is borrowed without the side effect).
+    [Fact]
+    public void A_margin_order_beyond_the_balance_fails_with_the_exchanges_message()
+    {
+        var connection = Trading();
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+            OrderTypeId = OrderType.Limit, Price = 29000, Quantity = 1, TimeInForce = TimeInForce.GTC,
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
+        Assert.Contains("insufficient balance", placed.Message);
+    }
+}
