@@ -116,6 +116,8 @@ public abstract class MultiVendor : Vendor
 
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => this.tradingVendor?.GetAllowedOrderTypes(token) ?? base.GetAllowedOrderTypes(token);
 
+    public override PnL CalculatePnL(PnLRequestParameters parameters) => (this.tradingVendor as Vendor)?.CalculatePnL(parameters) ?? base.CalculatePnL(parameters);
+
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => this.tradingVendor != null ? this.tradingVendor.PlaceOrder(parameters) : base.PlaceOrder(parameters);
 
     public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) => this.tradingVendor != null ? this.tradingVendor.ModifyOrder(parameters) : base.ModifyOrder(parameters);

@@ -102,6 +102,25 @@ public sealed class CoinFuturesTests
         Assert.Equal((Side.Buy, 300d, 29000d), (position.Side, position.Quantity, position.OpenPrice));
     }
 
+    // Inverse contracts: n contracts of 100 USD from 29000 to the mark price 30000 gain n x 100 x (1/29000 - 1/30000) BTC,
+    // in the base coin (a linear reckoning would give n x 100000 USD).
+    [Fact]
+    public void The_positions_profit_is_reckoned_in_coin()
+    {
+        var connection = Trading();
+        SpotFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSD_PERP"), "the position");
+        var position = Core.Instance.Positions.Single(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSD_PERP");
+
+        var pnl = Core.Instance.CalculatePnL(new PnLRequestParameters
+        {
+            Account = position.Account, Symbol = position.Symbol, PositionId = position.Id, Quantity = position.Quantity,
+            Side = position.Side, OpenPrice = position.OpenPrice, ClosePrice = 30000,
+        });
+
+        Assert.Equal("BTC", pnl.GrossPnL.AssetID);
+        Assert.Equal(position.Quantity * 100 * (1 / 29000d - 1 / 30000d), pnl.GrossPnL.Value, 9);
+    }
+
     [Fact]
     public void Places_and_cancels_a_contract_limit_order()
     {

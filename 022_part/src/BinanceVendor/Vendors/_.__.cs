@@ -179,8 +179,8 @@ namespace BinanceVendor.Vendors
         {
             base.OnConnected(token);
 
-            // Isolated account figures refresh every 10 seconds. Listen tokens are recreated every
-            // 23 hours and their streams reconnected.
+            // Isolated account figures and the margin account refresh every 10 seconds. Listen
+            // tokens are recreated every 23 hours and their streams reconnected.
             ActionRepeater.BeginRepeat(Repeater_LoadIsolatedAccountInformation_Callback, TimeSpan.FromSeconds(10));
             ActionRepeater.BeginRepeat(Repeater_LoadListenTokens_Callback, TimeSpan.FromHours(23));
             ActionRepeater.BeginRepeat(Repeater_LoadAccountInformation_Callback, TimeSpan.FromSeconds(10));
@@ -924,8 +924,8 @@ namespace BinanceVendor.Vendors
                 {
                     try
                     {
-                        // Exceptions are swallowed so the base repeater step in finally always
-                        // runs. A null result keeps the previous account info.
+                        // Exceptions are swallowed so the repeater keeps running. A null result
+                        // keeps the previous account info.
                         var accountInfo = task.Sync(out var error);
 
                         if (accountInfo == null)
