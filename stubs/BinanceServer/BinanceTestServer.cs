@@ -1,5 +1,5 @@
-// Stands in for the exchange's REST API (/api/v3, /papi/v1) and its WebSocket servers (combined market
-// streams at /stream, the user-data WebSocket API at /ws-api/v3) for tests. Listens on 127.0.0.1 on a free
+// Stands in for the exchange's REST API (/api/v3, /papi/v1; /fapi, /dapi, /sapi margin in their own files) and its
+// WebSocket servers (combined market streams at /stream, the user-data WebSocket API at /ws-api/v3) for tests. Listens on 127.0.0.1 on a free
 // port only. Signed calls are checked like the exchange checks them: API key header, HMAC-SHA256 of the
 // query before "&signature=", timestamp inside recvWindow. Each reply carries the used request weight of
 // the current minute (x-mbx-used-weight-1m).
@@ -516,8 +516,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
 
     /// <summary>
     /// WebSocket API user-data subscription signed with the account's secret (params sorted by name,
-    /// joined as a query, HMAC-SHA256). Once subscribed, each open spot order of the account is sent as
-    /// an executionReport event.
+    /// joined as a query, HMAC-SHA256), or by a margin listen token. Once subscribed by signature, each open spot
+    /// order of the account is sent as an executionReport event.
     /// </summary>
     private IEnumerable<JsonNode> UserDataRequest(JsonObject request, WsSession session)
     {
