@@ -1,5 +1,5 @@
-// Stands in for the exchange's REST API (/api/v3, /papi/v1) and its WebSocket servers (combined market
-// streams at /stream, the user-data WebSocket API at /ws-api/v3) for tests. Listens on 127.0.0.1 on a free
+// Stands in for the exchange's REST API (/api/v3, /papi/v1; /fapi, /dapi, /sapi margin in their own files) and its
+// WebSocket servers (combined market streams at /stream, the user-data WebSocket API at /ws-api/v3) for tests. Listens on 127.0.0.1 on a free
 // port only. Signed calls are checked like the exchange checks them: API key header, HMAC-SHA256 of the
 // query before "&signature=", timestamp inside recvWindow. Each reply carries the used request weight of
 // the current minute (x-mbx-used-weight-1m).
@@ -107,6 +107,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
 
         MapUsdtFutures();
         MapUsdtFuturesTrading();
+        MapCoinFutures();
+        MapMargin();
 
         // ---- WebSockets ----
         app.Map("/stream", (Func<HttpContext, Task>)(ctx => WebSocketSession(ctx, MarketStreamRequest)));
@@ -120,7 +122,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         app.MapMethods(path, [method], async (HttpContext ctx) =>
         {
             Requests.Enqueue($"{method} {path}");
-            var used = AddWeight(path is "/api/v3/depth" or "/fapi/v1/depth" ? DepthWeight(ctx) : weight);
+            var used = AddWeight(path is "/api/v3/depth" or "/fapi/v1/depth" or "/dapi/v1/depth" ? DepthWeight(ctx) : weight);
             ctx.Response.Headers[WeightHeader] = used.ToString();
 
             int status = 200;
@@ -514,8 +516,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
 
     /// <summary>
     /// WebSocket API user-data subscription signed with the account's secret (params sorted by name,
-    /// joined as a query, HMAC-SHA256). Once subscribed, each open spot order of the account is sent as
-    /// an executionReport event.
+    /// joined as a query, HMAC-SHA256), or by a margin listen token. Once subscribed by signature, each open spot
+    /// order of the account is sent as an executionReport event.
     /// </summary>
     private IEnumerable<JsonNode> UserDataRequest(JsonObject request, WsSession session)
     {
@@ -552,6 +554,18 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
                     yield return new JsonObject { ["subscriptionId"] = 0, ["event"] = ExecutionReport(order) };
                 break;
 
+            case "userDataStream.subscribe.listenToken":
+                // a margin account's stream: the listen token names the account
+                if (TradingState.Get(p, "listenToken") is not { } token || !listenTokens.TryGetValue(token, out var owner))
+                {
+                    yield return Fail(400, -1125, "This listenToken does not exist.");
+                    yield break;
+                }
+                session.Account = owner;
+                yield return new JsonObject { ["id"] = id, ["status"] = 200, ["result"] = new JsonObject { ["subscriptionId"] = 0 } };
+                break;
+
+            case "userDataStream.unsubscribe.listenToken":
             case "userDataStream.unsubscribe.signature":
                 session.Account = null;
                 yield return new JsonObject { ["id"] = id, ["status"] = 200, ["result"] = new JsonObject() };
