@@ -21,4 +21,7 @@ public enum AvailableDerivatives
     // the symbol lookup's names: not told by the vendor; futures present
     Unknown = None,
     Future = Present,
+    // names 035's Welteno vendor uses
+    Standard = Present,
+    Extended = All,
 }

@@ -56,4 +56,6 @@ public enum ComparingType
     BigNumber = Double,
     // 022's futures account items: a number coloured by its sign (sorted as a number)
     Colorfull = Double,
+    // names 035's Welteno vendor uses
+    CustomDateTime = DateTime,
 }

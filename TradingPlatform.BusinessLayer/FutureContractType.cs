@@ -33,4 +33,7 @@ public enum FutureContractType
     // names 035's QUAREVIA vendor uses
     Active = Definite,
     Quarterly = 700, // the POC line's quarterly contracts (h/chartD)
+    // names 035's Welteno vendor uses: a commodity outright; a plain contract
+    Commodity = Outright,
+    Simple = Definite,
 }

@@ -48,4 +48,6 @@ public enum NettingType
     OnePositionPerSide = MultiPosition,
     // 022's futures position mode selector: hedge mode (long and short positions of a symbol side by side)
     NetAndHedge = MultiPosition,
+    // names 035's Welteno vendor uses: one netted position
+    Combined = Netting,
 }

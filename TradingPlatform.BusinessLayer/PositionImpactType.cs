@@ -18,4 +18,6 @@ public enum PositionImpactType
     ClosingInstruction = Close,
     Unknown = 100,
     Possible = 101,
+    // 035's Welteno vendor: the trade neither opens nor closes
+    None = Unknown,
 }

@@ -5,7 +5,7 @@ public partial class Report
 {
     public List<ReportColumn> Columns { get; } = new();
 
-    public List<ReportRow> Rows { get; } = new();
+    public List<ReportRow> Rows { get; set; } = new();
 
     public void AddColumn(string header, ComparingType comparingType = ComparingType.String) => this.Columns.Add(new ReportColumn(header, comparingType));
 

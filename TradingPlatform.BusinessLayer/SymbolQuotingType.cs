@@ -39,4 +39,7 @@ public enum SymbolQuotingType
     // names 035's QUAREVIA vendor uses
     PerTick = TickCost,
     Currency = Money, // the option desk's name: priced in money through the underlier's tick cost
+    // names 035's Welteno vendor uses: futures in contracts worth the tick cost; options quoted in percent
+    Nominal = TickCost,
+    Percentage = 900,
 }

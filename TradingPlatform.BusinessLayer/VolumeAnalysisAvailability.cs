@@ -5,4 +5,6 @@ public enum VolumeAnalysisAvailability
 {
     None,
     Always,
+    // the vendor serves it for its own periods (035's Welteno)
+    Custom,
 }

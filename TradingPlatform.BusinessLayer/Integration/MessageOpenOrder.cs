@@ -41,6 +41,9 @@ public partial class MessageOpenOrder : Message
     public string PositionId { get; set; }
     [ProtoMember(17)]
     public string Comment { get; set; }
+
+    /// <summary>The server's remarks on this state of the order.</summary>
+    public string Remarks { get; set; }
     [ProtoMember(18)]
     public string GroupId { get; set; }
 

@@ -4,7 +4,4 @@ public partial class MessageOrderHistory
 {
     /// <summary>The trailing distance of a trailing-stop order (NaN for other orders).</summary>
     public double TrailOffset { get; set; } = double.NaN;
-
-    /// <summary>The server's remarks on this state of the order.</summary>
-    public string Remarks { get; set; }
 }

@@ -13,6 +13,9 @@ public partial class ResponseWaiterBase
 
     public long RequestId { get; }
 
+    /// <summary>Set by a reply handler when the reply tells the request failed.</summary>
+    public bool isFailed { get; set; }
+
     public bool isFinish
     {
         get => this.finish;

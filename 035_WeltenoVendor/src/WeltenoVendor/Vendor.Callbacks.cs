@@ -376,7 +376,7 @@ public sealed partial class WeltenoVendor : Vendor
             {
                 this.stopGenerateLeve2FromLevel1SymbolIds.Add(targetId);
 
-                var respMsg = this.CreateDom(obj, targetId);
+                var respMsg = CreateDom(obj, targetId);
                 base.PushMessage(respMsg);
             }
         }
@@ -393,7 +393,7 @@ public sealed partial class WeltenoVendor : Vendor
         {
             foreach (var targetId in targetIds)
             {
-                var respMsg = this.CreateLevel(obj, targetId, time);
+                var respMsg = CreateLevel(obj, targetId, time);
                 base.PushMessage(respMsg);
             }
         }
@@ -410,7 +410,7 @@ public sealed partial class WeltenoVendor : Vendor
         {
             foreach (var targetId in targetIds)
             {
-                var respMsg = this.CreateLevel(obj, targetId, time);
+                var respMsg = CreateLevel(obj, targetId, time);
                 base.PushMessage(respMsg);
             }
         }

@@ -78,7 +78,7 @@ namespace WeltenoVendor
             if (oldFlags == subscribtion.SubscriptionFlags)
                 return;
 
-            var instrumentType = this.GetSymbolType(rSymbol.InstrumentType);
+            var instrumentType = GetSymbolType(rSymbol.InstrumentType);
 
             if (subscribtion.SubscriptionFlags != 0)
             {
@@ -118,7 +118,7 @@ namespace WeltenoVendor
         /// </summary>
         public void UnSubscribeForUnderlier(RefDataInfo info)
         {
-            var underlyingId = this.GenerateOptionsUnderlyingId(info.Underlying, info.Expiration);
+            var underlyingId = GenerateOptionsUnderlyingId(info.Underlying, info.Expiration);
 
             if (this.subscribedOptionsByUnderlyings.TryGetValue(underlyingId, out var symbolsIds))
                 symbolsIds.Remove(info.Symbol);
@@ -146,7 +146,7 @@ namespace WeltenoVendor
 
             var current = this.GetCurrentSymbolForFuture(rSymbol);
             rSymbol = current;
-            return this.GenerateSymbolId(current.Symbol, current.Exchange);
+            return GenerateSymbolId(current.Symbol, current.Exchange);
         }
 
         private static DOMQuote CreateDom(OrderBookInfo obj, string symbolId)

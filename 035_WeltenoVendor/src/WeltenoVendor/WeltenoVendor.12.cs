@@ -5,14 +5,11 @@ using WeltenoVendor.Providers;
 using WeltenoVendor.Requests;
 using WeltenoVendor.Settings;
 using System.Collections.Concurrent;
+using com.prideren.rapi;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
 using AccountInfo = com.prideren.rapi.AccountInfo;
-using Instrument = com.prideren.rapi.Instrument;
-using MessageTimeBar = com.prideren.rapi.MessageTimeBar;
 using PnlInfo = com.prideren.rapi.PnlInfo;
-using Request = TradingPlatform.BusinessLayer.Integration.Request;
-using RestartInfo = com.prideren.rapi.RestartInfo;
-using PnlParams = com.prideren.rapi.PnlParams;
-using OrderLogEntry = com.prideren.rapi.OrderLogEntry;
 using TradingPlatform.BusinessLayer.Utils.Extensions;
 
 namespace WeltenoVendor

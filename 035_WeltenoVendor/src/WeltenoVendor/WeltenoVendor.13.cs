@@ -44,7 +44,7 @@ namespace WeltenoVendor
                 // Example: buy 2 at 100, close 101, point value 50 gives (101 - 100) * 2 * 50 =
                 // 100; a sell flips the sign.
                 if (pnlInfo.AvgOpenFillPrice.Use)
-                    grossPnl = (parameters.Side == Side.BUY ? 1 : -1) * (parameters.ClosePrice - pnlInfo.AvgOpenFillPrice.Value) * parameters.Quantity * rSymbol.SinglePointValue;
+                    grossPnl = (parameters.Side == Side.Buy ? 1 : -1) * (parameters.ClosePrice - pnlInfo.AvgOpenFillPrice.Value) * parameters.Quantity * rSymbol.SinglePointValue;
                 else
                     grossPnl = pnlInfo.OpenPnl.Value;
             }

@@ -5,6 +5,7 @@ using System.Collections.Concurrent;
 using System.Diagnostics;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
 using WeltenoVendor.SettingsManagement;
 using WeltenoVendor.UserSettings;
 using com.prideren.rapi;
@@ -245,7 +246,7 @@ namespace WeltenoVendor
                         this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(obj.Remarks));
                     }
                     break;
-                case OrderStatus.Failed:
+                case OrderStatus.Refused:
                     // A failed modify or a failed link leaves the original order working, so only
                     // other failures close it.
                     if (obj.Status != Constants.LINE_STATUS_MODIFY_FAILED && obj.Status != LINK_ORDERS_FAILED)
@@ -375,8 +376,8 @@ namespace WeltenoVendor
                 Comment = executions.UserMsg,
                 PositionImpactType = executions.PositionDisposition switch
                 {
-                    "opening" => PositionImpactType.Opening,
-                    "closing" => PositionImpactType.Closing,
+                    "opening" => PositionImpactType.Open,
+                    "closing" => PositionImpactType.Close,
                     _ => PositionImpactType.None,
                 },
             };
@@ -439,12 +440,12 @@ namespace WeltenoVendor
             {
                 if (completionReason == Constants.COMPLETION_REASON_CANCEL)
                 {
-                    return OrderStatus.Canceled;
+                    return OrderStatus.Cancelled;
                 }
 
                 if (completionReason == Constants.COMPLETION_REASON_FAILURE)
                 {
-                    return OrderStatus.Failed;
+                    return OrderStatus.Refused;
                 }
 
                 if (completionReason == Constants.COMPLETION_REASON_FILL)
@@ -460,7 +461,7 @@ namespace WeltenoVendor
 
                 if (completionReason == Constants.COMPLETION_REASON_REJECT)
                 {
-                    return OrderStatus.Failed;
+                    return OrderStatus.Refused;
                 }
 
                 if (completionReason == Constants.COMPLETION_REASON_UNKNOWN)
@@ -480,7 +481,7 @@ namespace WeltenoVendor
             }
             if (status == Constants.LINE_STATUS_CANCEL_SENT_TO_EXCH)
             {
-                return OrderStatus.Canceled;
+                return OrderStatus.Cancelled;
             }
             if (status == Constants.LINE_STATUS_MODIFY_SENT_TO_EXCH)
             {
@@ -492,7 +493,7 @@ namespace WeltenoVendor
             }
             if (status == Constants.LINE_STATUS_CANCEL_RCVD_BY_EXCH_GWAY)
             {
-                return OrderStatus.Canceled;
+                return OrderStatus.Cancelled;
             }
             if (status == Constants.LINE_STATUS_MODIFY_RCVD_BY_EXCH_GWAY)
             {
@@ -512,11 +513,11 @@ namespace WeltenoVendor
             }
             if (status == Constants.LINE_STATUS_MODIFY_FAILED)
             {
-                return OrderStatus.Failed;
+                return OrderStatus.Refused;
             }
             if (status == Constants.LINE_STATUS_CANCEL_FAILED)
             {
-                return OrderStatus.Failed;
+                return OrderStatus.Refused;
             }
             if (status == Constants.LINE_STATUS_MODIFIED)
             {
@@ -524,7 +525,7 @@ namespace WeltenoVendor
             }
             if (status == LINK_ORDERS_FAILED)
             {
-                return OrderStatus.Failed;
+                return OrderStatus.Refused;
             }
             return OrderStatus.None;
         }

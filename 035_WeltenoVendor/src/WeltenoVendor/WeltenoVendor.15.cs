@@ -57,7 +57,7 @@ namespace WeltenoVendor
                     if (order.ReportType == Constants.REPORT_TYPE_SOD_MODIFY
                         || order.ReportType == Constants.REPORT_TYPE_SOD)
                         continue;
-                    var trade = this.CreateTradeMessage(order);
+                    var trade = CreateTradeMessage(order);
                     // Both bounds are inclusive.
                     if (trade.DateTime < parameters.From || trade.DateTime > parameters.To)
                         continue;

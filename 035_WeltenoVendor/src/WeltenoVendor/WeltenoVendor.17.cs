@@ -12,16 +12,12 @@ namespace WeltenoVendor
 
     using Duende.IdentityModel.OidcClient;
 
-    using WeltenoVendor.OrderHandlers;
-    using WeltenoVendor.OrderTypes;
-    using WeltenoVendor.RulesProviders;
 
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
     using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.BusinessLayer.Utils.Tooltips;
 
-    using static WeltenoVendor.WeltenoVendor.SettingNameRegistry;
 
     public sealed partial class WeltenoVendor : Vendor
     {

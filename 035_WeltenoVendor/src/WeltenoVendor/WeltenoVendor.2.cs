@@ -15,7 +15,6 @@ using UsersAudit;
 using com.prideren.rapi.@enum;
 using Convert = System.Convert;
 using NotSupportedException = System.NotSupportedException;
-using Trace = com.prideren.omne.om.trace;
 
 namespace WeltenoVendor;
 
@@ -43,10 +42,7 @@ public sealed partial class WeltenoVendor : Vendor
 	/// Subscription flags requested for day-bar data: best bid/offer (plain and non-display), last
 	/// trade and volume.
 	/// </summary>
-	private readonly SubscriptionFlags daybarFlags = new(MarketDataType.DAY_BAR,
-		SubscriptionFlags.AllFlags.BBO | SubscriptionFlags.AllFlags.NDBBO |
-		SubscriptionFlags.AllFlags.LAST_TRADE_EX |
-		SubscriptionFlags.AllFlags.VOLUME);
+	private readonly SubscriptionFlags daybarFlags = SubscriptionFlags.Best | SubscriptionFlags.Prints | SubscriptionFlags.TradeVolume;
 
 	private const string SETTINGITEM_SERVER_NAME = "Server";
 	private const string SETTINGITEM_CONNECT_TO_MARKET_DATA_SERVICE = "Market data";

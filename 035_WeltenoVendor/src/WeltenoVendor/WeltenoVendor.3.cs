@@ -10,13 +10,6 @@ using TradingPlatform.BusinessLayer.FixIntegration;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.OptionCalculator;
 using TradingPlatform.BusinessLayer.Utils;
-using static Iss.Samtrade.Omne.Aggregate.API.ReqGetBalanceSnapshot;
-using static Iss.Samtrade.Omne.Aggregate.API.RspGetBalanceSnapshot;
-using static Iss.Samtrade.Omne.Main.API.AvailableMessage;
-using static Iss.Samtrade.Omne.Main.API.OmneRequest;
-using static Iss.Samtrade.Omne.Main.API.Product;
-using static Iss.Samtrade.Omne.Main.API.Symbol;
-using static RCBL.R_API;
 
 
 namespace WeltenoVendor

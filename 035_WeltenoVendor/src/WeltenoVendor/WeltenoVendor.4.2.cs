@@ -117,7 +117,7 @@ namespace WeltenoVendor
                         // With no cached quote the trigger price stays unset. Example: buy with
                         // ask 100.00 and offset 4 sets the trigger 4 ticks above the ask.
                         if (this.lastQuotesCache.TryGetValue(sym, out var lastQuote))
-                            nParams.TriggerPrice = parameters.Side == Side.BUY ? parameters.Symbol.CalculatePrice(lastQuote.Ask, parameters.TrailOffset) : parameters.Symbol.CalculatePrice(lastQuote.Bid, -parameters.TrailOffset);
+                            nParams.TriggerPrice = parameters.Side == Side.Buy ? parameters.Symbol.CalculatePrice(lastQuote.Ask, parameters.TrailOffset) : parameters.Symbol.CalculatePrice(lastQuote.Bid, -parameters.TrailOffset);
                         break;
                     }
                 case "Market":

@@ -80,10 +80,10 @@ namespace WeltenoVendor
                         nParams.TrailingStop = true;
                         // A buy trail follows the best ask and a sell trail follows the best bid,
                         // matching the side used for the initial trigger below.
-                        nParams.TrailByPriceId = parameters.Side == Side.BUY ? Constants.PRICE_ID_BEST_ASK : Constants.PRICE_ID_BEST_BID;
+                        nParams.TrailByPriceId = parameters.Side == Side.Buy ? Constants.PRICE_ID_BEST_ASK : Constants.PRICE_ID_BEST_BID;
                         nParams.TrailByTicks = (int)parameters.TrailOffset;
                         if (this.lastQuotesCache.TryGetValue(sym, out var lastQuote))
-                            nParams.TriggerPrice = parameters.Side == Side.BUY ? parameters.Symbol.CalculatePrice(lastQuote.Ask, parameters.TrailOffset) : parameters.Symbol.CalculatePrice(lastQuote.Bid, -parameters.TrailOffset);
+                            nParams.TriggerPrice = parameters.Side == Side.Buy ? parameters.Symbol.CalculatePrice(lastQuote.Ask, parameters.TrailOffset) : parameters.Symbol.CalculatePrice(lastQuote.Bid, -parameters.TrailOffset);
                         OrderSettingForWeltenoConvertToMarket.FillTouchedOrderParameters(parameters, nParams);
                         break;
                     }
@@ -102,8 +102,8 @@ namespace WeltenoVendor
         {
             return side switch
             {
-                Side.BUY => Constants.BUY_SELL_TYPE_BUY,
-                Side.SELL => Constants.BUY_SELL_TYPE_SELL,
+                Side.Buy => Constants.BUY_SELL_TYPE_BUY,
+                Side.Sell => Constants.BUY_SELL_TYPE_SELL,
                 _ => throw new Exception("Unknown side"),
             };
         }
@@ -113,14 +113,14 @@ namespace WeltenoVendor
         /// </summary>
         internal static Side GetSide(string side)
         {
-            return side == Constants.BUY_SELL_TYPE_SELL ? Side.SELL : Side.BUY;
+            return side == Constants.BUY_SELL_TYPE_SELL ? Side.Sell : Side.Buy;
         }
 
         private static string GetOrderDuration(TimeInForce tiff)
         {
             return tiff switch
             {
-                TimeInForce.DAY => Constants.ORDER_DURATION_DAY,
+                TimeInForce.Day => Constants.ORDER_DURATION_DAY,
                 TimeInForce.FillOrKill => Constants.ORDER_DURATION_FOK,
                 TimeInForce.GTC => Constants.ORDER_DURATION_GTC,
                 TimeInForce.IOC => Constants.ORDER_DURATION_IOC,
@@ -132,7 +132,7 @@ namespace WeltenoVendor
         /// Maps broker order types back to platform ids; a stop-market is a trailing stop only when
         /// the trailing flag is set, and external or unknown types fall back to Market.
         /// </summary>
-        private static string GetOrderTypeId(string orderType, bool trailing)
+        private static string GetOrderTypeId(string orderType, bool trailing = false)
         {
             if (orderType == Constants.ORDER_TYPE_MARKET)
                 return "Market";

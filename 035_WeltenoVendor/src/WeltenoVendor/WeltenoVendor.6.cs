@@ -55,7 +55,7 @@ namespace WeltenoVendor
                     ExchangeId = requestParameters.ExchangeId,
                     UnderlierId = requestParameters.UnderlierId,
                     ExpirationDate = dt,
-                    SerieType = binaryContracts != null && binaryContracts.Products.Contains(product) ? OptionSerieType.Binary : OptionSerieType.Option
+                    SerieType = binaryContracts != null && binaryContracts.Products.Contains(product) ? OptionSerieType.Binary : OptionSerieType.Standard
                 }));
             }
             return result;

@@ -98,9 +98,9 @@ namespace WeltenoVendor
 			}
 		}
 		
-		public override TradingPlatform.BusinessLayer.Integration.HistoryMetadata GetHistoryMetadata(System.Threading.CancellationToken cancelationToken)
+		public override TradingPlatform.BusinessLayer.HistoryMetadata GetHistoryMetadata(System.Threading.CancellationToken cancelationToken)
 		{
-			TradingPlatform.BusinessLayer.Integration.HistoryMetadata metadata = new TradingPlatform.BusinessLayer.Integration.HistoryMetadata();
+			TradingPlatform.BusinessLayer.HistoryMetadata metadata = new TradingPlatform.BusinessLayer.HistoryMetadata();
 			metadata.AllowedAggregations = new string[]
 			{
 				"Tick",
@@ -177,7 +177,9 @@ namespace WeltenoVendor
 		private IList<TradingPlatform.BusinessLayer.IHistoryItem> LoadTicks(TradingPlatform.BusinessLayer.HistoryRequestParameters requestParameters, com.prideren.rapi.RefDataInfo rsymbol)
 		{
 			List<TradingPlatform.BusinessLayer.IHistoryItem> resultTicks = new List<TradingPlatform.BusinessLayer.IHistoryItem>();
-			if (this.lastStorages.TryGetValue(requestParameters.SymbolId, out var quoteStorage) && quoteStorage.TryGet(requestParameters.Interval, out TradingPlatform.BusinessLayer.Last[] quotes, out Interval<DateTime> newInterval))
+			TradingPlatform.BusinessLayer.Last[] quotes = null;
+			Interval<DateTime> newInterval = default;
+			if (this.lastStorages.TryGetValue(requestParameters.SymbolId, out var quoteStorage) && quoteStorage.TryGet(requestParameters.Interval, ref quotes, ref newInterval))
 			{
 				// A default interval means the cache covers the whole request, so the cached
 				// quotes are returned without any network call. Otherwise the request is narrowed
@@ -215,7 +217,7 @@ namespace WeltenoVendor
 			TradingPlatform.BusinessLayer.Integration.ResponseWaiter<List<com.prideren.rapi.BarInfo>> responseWaiter;
             do
             {
-                var cancelationToken = ((RequestParameters)requestParameters).CancellationToken;
+                var cancelationToken = requestParameters.CancellationToken;
                 if (cancelationToken.IsCancellationRequested)
                 {
                     break;
@@ -241,7 +243,7 @@ namespace WeltenoVendor
                 try
                 {
                     this.oEngine.replayBars(replayParams);
-                    responceResult = responseWaiter.WaitForResponse(TimeSpan.FromSeconds(30), ((RequestParameters)requestParameters).CancellationToken);
+                    responceResult = responseWaiter.WaitForResponse(TimeSpan.FromSeconds(30), requestParameters.CancellationToken);
                     TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log($"Welteno: Loading ticks (history): {responseWaiter.Elapsed}, {responceResult}, {responseWaiter.Response.Count} ticks, {replayRequest.FromTime.ToString(LOGS_TIME_FORMAT)}-{replayRequest.ToTime.ToString(LOGS_TIME_FORMAT)}", TradingPlatform.BusinessLayer.LoggingLevel.Debug);
                 }
                 catch (Exception ex)
@@ -277,7 +279,7 @@ namespace WeltenoVendor
                 List<TradingPlatform.BusinessLayer.IHistoryItem> bars = new List<TradingPlatform.BusinessLayer.IHistoryItem>();
                 foreach (com.prideren.rapi.BarInfo bar in responseWaiter.Response)
                 {
-                    cancelationToken = ((RequestParameters)requestParameters).CancellationToken;
+                    cancelationToken = requestParameters.CancellationToken;
                     if (cancelationToken.IsCancellationRequested)
                     {
                         break;
@@ -348,7 +350,7 @@ namespace WeltenoVendor
 			TradingPlatform.BusinessLayer.Integration.ResponseWaiter<List<com.prideren.rapi.BarInfo>> responseWaiter;
             do
             {
-                var cancelationToken = ((RequestParameters)replayRequest).CancellationToken;
+                var cancelationToken = replayRequest.CancellationToken;
                 if (cancelationToken.IsCancellationRequested)
                 {
                     break;
@@ -372,7 +374,7 @@ namespace WeltenoVendor
                     this.oEngine.replayBars(replayParams);
                     // Tick bar replays are given 180 seconds, against 30 seconds for each tick
                     // page.
-                    responceResult = responseWaiter.WaitForResponse(TimeSpan.FromSeconds(180), ((RequestParameters)replayRequest).CancellationToken);
+                    responceResult = responseWaiter.WaitForResponse(TimeSpan.FromSeconds(180), replayRequest.CancellationToken);
                     TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log($"Welteno: Loading bars: {responseWaiter.Elapsed}, {responceResult}, {responseWaiter.Response.Count} bars, Aggregation: {replayRequest.Aggregation}, {replayRequest.FromTime.ToString(LOGS_TIME_FORMAT)}-{replayRequest.ToTime.ToString(LOGS_TIME_FORMAT)}", TradingPlatform.BusinessLayer.LoggingLevel.Debug);
                 }
                 catch (Exception ex)
@@ -399,7 +401,7 @@ namespace WeltenoVendor
                 }
                 foreach (com.prideren.rapi.BarInfo bar in responseWaiter.Response)
                 {
-                    cancelationToken = ((RequestParameters)replayRequest).CancellationToken;
+                    cancelationToken = replayRequest.CancellationToken;
                     if (cancelationToken.IsCancellationRequested)
                     {
                         break;

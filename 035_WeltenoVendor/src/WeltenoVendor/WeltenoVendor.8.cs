@@ -20,7 +20,7 @@ public sealed partial class WeltenoVendor : Vendor
     {
         var result = new List<IHistoryItem>();
 
-        var replayBarsParams = this.CreateHistoryBarsRequestParams(requestParameters, rsymbol);
+        var replayBarsParams = CreateHistoryBarsRequestParams(requestParameters, rsymbol);
         if (replayBarsParams == null)
         {
             return result;
@@ -141,7 +141,7 @@ public sealed partial class WeltenoVendor : Vendor
     {
         var result = new List<IHistoryItem>();
 
-        var replayBarsParams = this.CreateHistoryBarsRequestParams(requestParameters, rsymbol);
+        var replayBarsParams = CreateHistoryBarsRequestParams(requestParameters, rsymbol);
         if (replayBarsParams == null)
         {
             return result;
@@ -250,7 +250,7 @@ public sealed partial class WeltenoVendor : Vendor
     {
         var result = new List<IHistoryItem>();
 
-        var replayBarsParams = this.CreateHistoryBarsRequestParams(requestParameters, rsymbol);
+        var replayBarsParams = CreateHistoryBarsRequestParams(requestParameters, rsymbol);
         if (replayBarsParams == null)
         {
             return result;
@@ -452,7 +452,7 @@ public sealed partial class WeltenoVendor : Vendor
 
                     Price = (double)tick.Price,
                     Volume = (double)tick.Size,
-                    AggressorFlag = this.GetAggressotFlag(tick.AggressorSide)
+                    AggressorFlag = GetAggressotFlag(tick.AggressorSide)
                 };
 
                 // Trades sharing a timestamp, or arriving out of order, are pushed forward one

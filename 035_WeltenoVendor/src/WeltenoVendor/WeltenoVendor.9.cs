@@ -20,7 +20,6 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.BusinessLayer.Utils.Storage.InMemory;
 using ServerStreamModule.Security;
 using ServerStreamModule.Security.Serializable;
-using LoginInfo = TradingPlatform.BusinessLayer.Integration.Security.Serializable.LoginInfo;
 
 namespace WeltenoVendor
 {
@@ -76,7 +75,7 @@ namespace WeltenoVendor
                     {
                         switch (timeHistoryAggregation.Period.BasePeriod)
                         {
-                            case BasePeriod.Ticks:
+                            case BasePeriod.Tick:
                                 {
                                     requestParams.Type = BarType.Tick;
                                     requestParams.SpecifiedTicks = timeHistoryAggregation.Period.PeriodMultiplier;
@@ -145,7 +144,7 @@ namespace WeltenoVendor
                     {
                         switch (timeStatisticsAggregation.Period.BasePeriod)
                         {
-                            case BasePeriod.Ticks:
+                            case BasePeriod.Tick:
                                 {
                                     requestParams.Type = BarType.Tick;
                                     requestParams.SpecifiedTicks = timeStatisticsAggregation.Period.PeriodMultiplier;
@@ -215,7 +214,7 @@ namespace WeltenoVendor
                         };
                         switch (volumeProfileAggregation.Period.BasePeriod)
                         {
-                            case BasePeriod.Ticks:
+                            case BasePeriod.Tick:
                                 {
                                     requestParams.Type = BarType.Tick;
                                     requestParams.SpecifiedTicks = volumeProfileAggregation.Period.PeriodMultiplier;
@@ -280,9 +279,9 @@ namespace WeltenoVendor
         private static AggressorFlag GetAggressotFlag(string aggressorSide)
         {
             return aggressorSide == Constants.BUY_SELL_TYPE_BUY
-                ? AggressorFlag.Buyer
+                ? AggressorFlag.Buy
                 : aggressorSide == Constants.BUY_SELL_TYPE_SELL
-                    ? AggressorFlag.Seller
+                    ? AggressorFlag.Sell
                     : AggressorFlag.Undefined;
         }
 
@@ -297,7 +296,7 @@ namespace WeltenoVendor
             {
                 VolumeAnalysisAvailability = VolumeAnalysisAvailability.Custom,
                 BuildUncompletedBars = true,
-                DownloadingStepByPeriod = new()
+                DownloadingStepByPeriod = new Dictionary<Period, TimeSpan>()
                 {
                     [Period.MIN1] = TimeSpan.FromMinutes(10000),
                 }
@@ -329,7 +328,7 @@ namespace WeltenoVendor
 
             // Tick periods have to go through the tick-bar aggregation; every other period uses
             // time aggregation. Both map to matching bar types in CreateHistoryBarsRequestParams.
-            if (requestParameters.Period.BasePeriod == BasePeriod.Ticks)
+            if (requestParameters.Period.BasePeriod == BasePeriod.Tick)
                 rParams.Aggregation = new HistoryAggregationTickBars(requestParameters.Period.PeriodMultiplier, HistoryType.Last);
             else
                 rParams.Aggregation = new HistoryAggregationTime(requestParameters.Period, HistoryType.Last);
@@ -466,7 +465,7 @@ namespace WeltenoVendor
             var prevFlags = subscribtionInfo.SubscriptionFlags;
             switch (parameters.SubscribeType)
             {
-                case SubscribeQuoteType.BidAsk:
+                case SubscribeQuoteType.Quote:
                     subscribtionInfo.SubscriptionFlags |= SubscriptionFlags.Best;
                     break;
                 case SubscribeQuoteType.Last:
