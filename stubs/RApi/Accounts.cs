@@ -11,7 +11,7 @@ namespace com.prideren.rapi
         public string AccountId { get; set; }
         public string AccountName { get; set; }
         public RmsInfo RmsInfo { get; set; } = new();
-        public AutoLiquidateInfo AutoLiquidateInfo { get; set; }
+        public AutoLiquidateInfo AutoLiquidateInfo { get; set; } = new();
     }
 
     /// <summary>The risk settings of an account.</summary>
