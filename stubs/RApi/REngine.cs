@@ -32,7 +32,7 @@ namespace com.prideren.rapi
         private RCallbacks callbacks;
         private RServer server;
         private string user;
-        internal readonly Dictionary<string, SubscriptionFlags> subscriptions = new();
+        internal readonly Dictionary<string, (SubscriptionFlags Flags, object Context)> subscriptions = new();
         internal readonly HashSet<string> orderAccounts = new(), pnlAccounts = new(), bracketAccounts = new();
 
         public REngine(REngineParams oParams)
@@ -202,7 +202,7 @@ namespace com.prideren.rapi
 
         public void subscribe(string sExchange, string sSymbol, SubscriptionFlags flags, object context) => Do(s =>
         {
-            subscriptions[RServer.Key(sExchange, sSymbol)] = flags;
+            subscriptions[RServer.Key(sExchange, sSymbol)] = (flags, context);
             if ((flags & SubscriptionFlags.Best) != 0 && s.quotes.TryGetValue(RServer.Key(sExchange, sSymbol), out var q))
             {
                 var (ss, us) = RServer.Now();
@@ -217,7 +217,7 @@ namespace com.prideren.rapi
         public void subscribeByUnderlying(string sUnderlying, string sExchange, string sExpiration, SubscriptionFlags flags, object context) => Do(s =>
         {
             foreach (var i in s.instruments.Select(i => i.Info).Where(i => i.Underlying == sUnderlying && i.Exchange == sExchange && i.Expiration == sExpiration))
-                subscriptions[RServer.Key(i.Exchange, i.Symbol)] = flags;
+                subscriptions[RServer.Key(i.Exchange, i.Symbol)] = (flags, context);
         });
 
         public void unsubscribeByUnderlying(string sUnderlying, string sExchange, string sExpiration) => Do(s =>

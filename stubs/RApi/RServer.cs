@@ -61,10 +61,10 @@ namespace com.prideren.rapi
             {
                 quotes[Key(exchange, symbol)] = (bid, bidSize, ask, askSize);
                 var (s, u) = Now();
-                foreach (var e in EnginesFor(exchange, symbol, SubscriptionFlags.Best))
+                foreach (var (e, context) in EnginesFor(exchange, symbol, SubscriptionFlags.Best))
                     e.Post(cb => cb.BestBidAskQuote(
-                        new BidInfo { Exchange = exchange, Symbol = symbol, Price = bid, Size = bidSize, Ssboe = s, Usecs = u, CallbackType = CallbackType.Update },
-                        new AskInfo { Exchange = exchange, Symbol = symbol, Price = ask, Size = askSize, Ssboe = s, Usecs = u, CallbackType = CallbackType.Update }));
+                        new BidInfo { Exchange = exchange, Symbol = symbol, Price = bid, Size = bidSize, Ssboe = s, Usecs = u, Context = context, CallbackType = CallbackType.Update },
+                        new AskInfo { Exchange = exchange, Symbol = symbol, Price = ask, Size = askSize, Ssboe = s, Usecs = u, Context = context, CallbackType = CallbackType.Update }));
                 MatchAll(exchange, symbol);
             }
         }
@@ -77,8 +77,11 @@ namespace com.prideren.rapi
                 var (s, u) = Now();
                 var trade = new TradeInfo { Exchange = exchange, Symbol = symbol, Price = price, Size = size, AggressorSide = aggressorSide, Ssboe = s, Usecs = u, CallbackType = CallbackType.Update };
                 trades.Add(trade);
-                foreach (var e in EnginesFor(exchange, symbol, SubscriptionFlags.Prints))
-                    e.Post(cb => cb.TradePrint(trade));
+                foreach (var (e, context) in EnginesFor(exchange, symbol, SubscriptionFlags.Prints))
+                {
+                    var print = new TradeInfo { Exchange = exchange, Symbol = symbol, Price = price, Size = size, AggressorSide = aggressorSide, Ssboe = s, Usecs = u, Context = context, CallbackType = CallbackType.Update };
+                    e.Post(cb => cb.TradePrint(print));
+                }
                 MatchAll(exchange, symbol);
             }
         }
@@ -96,8 +99,11 @@ namespace com.prideren.rapi
         internal (RefDataInfo Info, double TickSize) Instrument(string exchange, string symbol) =>
             instruments.FirstOrDefault(i => i.Info.Exchange == exchange && (i.Info.Symbol == symbol || i.Info.TradingSymbol == symbol));
 
-        private IEnumerable<REngine> EnginesFor(string exchange, string symbol, SubscriptionFlags flag) =>
-            engines.Where(e => e.subscriptions.TryGetValue(Key(exchange, symbol), out var f) && (f & flag) != 0).ToList();
+        /// <summary>The engines subscribed to the flag for the instrument, each with the context its subscription carries
+        /// (every update of a subscription carries that same context object).</summary>
+        private List<(REngine, object)> EnginesFor(string exchange, string symbol, SubscriptionFlags flag) =>
+            engines.Where(e => e.subscriptions.TryGetValue(Key(exchange, symbol), out var f) && (f.Flags & flag) != 0)
+                .Select(e => (e, e.subscriptions[Key(exchange, symbol)].Context)).ToList();
 
         internal void ToAccount(AccountInfo account, Func<REngine, HashSet<string>> set, Action<RCallbacks> call)
         {

@@ -34,9 +34,7 @@ public sealed class WeltenoFixture : IDisposable
 
         Core.Instance.Initialize();
         Connection = CreateConnection(Password);
-        var logs = new List<string>(); Core.Instance.Loggers.NewLog += e => { lock (logs) logs.Add(e.Message + " " + e.Exception); };
         var result = Connection.Connect();
-        Assert.True(result.Success, "DBG " + string.Join("\n", logs));
         Assert.True(result.Success, result.Message);
     }
 
