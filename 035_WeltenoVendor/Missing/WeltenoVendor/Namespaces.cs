@@ -28,7 +28,6 @@ namespace TradingPlatform.BusinessLayer.Modifiers { }
 namespace TradingPlatform.BusinessLayer.OptionCalculator { }
 namespace TradingPlatform.BusinessLayer.Utils.Tooltips { }
 namespace Utils { }
-namespace UsersAudit { }
 namespace WeltenoVendor.Dto { }
 namespace WeltenoVendor.Enums { }
 namespace WeltenoVendor.Providers { }
