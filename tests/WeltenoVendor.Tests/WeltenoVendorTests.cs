@@ -5,7 +5,7 @@ namespace WeltenoVendor.Tests;
 
 /// <summary>
 /// The broker's systems stood in by stubs/RApi's RServer at 127.0.0.1 (a user with an active and a closed account, the
-/// ES December contract, a route to CME) and one connection of the part's Welteno vendor through the core; the
+/// ES and ZN December contracts, a route to CME only) and one connection of the part's Welteno vendor through the core; the
 /// vendor's ConnectionConfigOverride points its engine there. Welteno's Connect has no licence check.
 /// </summary>
 public sealed class WeltenoFixture : IDisposable
@@ -26,6 +26,11 @@ public sealed class WeltenoFixture : IDisposable
             Exchange = "CME", Symbol = "ESZ6", ProductCode = "ES", InstrumentType = "Future", Description = "E-Mini S&P 500 Dec 2026",
             Currency = "USD", Expiration = "20261218", SinglePointValue = 50, IsTradable = true,
         }, 0.25);
+        Server.AddInstrument(new RefDataInfo
+        {
+            Exchange = "CBOT", Symbol = "ZNZ6", ProductCode = "ZN", InstrumentType = "Future", Description = "10-Year T-Note Dec 2026",
+            Currency = "USD", Expiration = "20261218", SinglePointValue = 1000, IsTradable = true,
+        }, 0.015625);
         Server.AddTradeRoute("FCM", "CME", "globex");
         global::WeltenoVendor.WeltenoVendor.ConnectionConfigOverride = new WeltenoConnectionConfig
         {
@@ -174,5 +179,20 @@ public sealed class WeltenoVendorTests
 
         Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order }).Status);
         WeltenoFixture.WaitFor(() => !fixture.Connection.BusinessObjects.Orders.Any(o => o.Price == 5900), "the order to go");
+    }
+
+    // An order on an exchange the account's FCM has no route to is refused before anything is sent.
+    [Fact]
+    public void OrderWithoutTradeRouteIsRefused()
+    {
+        var zn = fixture.Connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = "ZNZ6@CBOT" });
+        var result = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Account = fixture.Connection.BusinessObjects.Accounts.Single(), Symbol = zn, Side = Side.Sell, Quantity = 1,
+            OrderTypeId = "Market", TimeInForce = TimeInForce.Day,
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Failure, result.Status);
+        Assert.Equal("TradeRoute have not found", result.Message);
     }
 }
