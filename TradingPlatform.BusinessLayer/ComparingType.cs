@@ -58,4 +58,6 @@ public enum ComparingType
     Colorfull = Double,
     // 022's account items: a count (sorted as a whole number)
     Discrete = Integer,
+    // names 035's Welteno vendor uses
+    CustomDateTime = DateTime,
 }

@@ -34,4 +34,7 @@ public enum FutureContractType
     Active = Definite,
     Quarterly = 700, // the POC line's quarterly contracts (h/chartD)
     Futures = Definite, // 022's COIN-M dated contracts
+    // names 035's Welteno vendor uses: a commodity outright; a plain contract
+    Commodity = Outright,
+    Simple = Definite,
 }
