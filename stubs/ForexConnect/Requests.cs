@@ -1,23 +1,30 @@
 // Stand-in for the ForexConnect .NET API (fxcore2): requests (table refreshes, orders as value maps, market-data
-// snapshots) and the server's timeframes. Each request gets its own id; an order request needs a Command.
+// snapshots) and the server's timeframes. Each request gets its own id; an order request needs a Command. The
+// session hands them to the in-process server (ForexConnectServer), which answers them.
 namespace fxcore2
 {
     public class O2GRequest
     {
         private static long lastId;
 
-        internal O2GRequest(string kind, IReadOnlyDictionary<O2GRequestParamsEnum, object> parameters = null)
+        internal O2GRequest(string command, IReadOnlyDictionary<O2GRequestParamsEnum, object> parameters = null)
         {
             RequestID = Interlocked.Increment(ref lastId).ToString();
-            Kind = kind;
+            Command = command;
             Parameters = parameters ?? new Dictionary<O2GRequestParamsEnum, object>();
         }
 
         public string RequestID { get; }
-        internal string Kind { get; }
+        internal string Command { get; }
         internal IReadOnlyDictionary<O2GRequestParamsEnum, object> Parameters { get; }
+        internal O2GTableType Table { get; init; }
+        internal string Instrument { get; init; }
+        internal O2GTimeframe Timeframe { get; init; }
+        internal int MaxBars { get; init; }
         internal DateTime From { get; set; }
         internal DateTime To { get; set; }
+
+        internal string Get(O2GRequestParamsEnum name) => Parameters.TryGetValue(name, out var value) ? Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture) : null;
     }
 
     public class O2GValueMap
@@ -41,7 +48,7 @@ namespace fxcore2
     {
         private string lastError = string.Empty;
 
-        public O2GRequestFactory(IEnumerable<O2GTimeframe> timeframes) => Timeframes = timeframes.ToList();
+        internal O2GRequestFactory(IEnumerable<O2GTimeframe> timeframes) => Timeframes = timeframes.ToList();
 
         public IReadOnlyList<O2GTimeframe> Timeframes { get; }
 
@@ -49,10 +56,10 @@ namespace fxcore2
 
         public O2GValueMap createValueMap() => new();
 
-        public O2GRequest createRefreshTableRequest(O2GTableType table) => new("Refresh:" + table);
+        public O2GRequest createRefreshTableRequest(O2GTableType table) => new("Refresh") { Table = table };
 
         public O2GRequest createRefreshTableRequestByAccount(O2GTableType table, string accountId)
-            => new("Refresh:" + table, new Dictionary<O2GRequestParamsEnum, object> { [O2GRequestParamsEnum.AccountID] = accountId });
+            => new("Refresh", new Dictionary<O2GRequestParamsEnum, object> { [O2GRequestParamsEnum.AccountID] = accountId }) { Table = table };
 
         /// <summary>An order request from a value map; null (with the reason in getLastError) when it has no command.</summary>
         public O2GRequest createOrderRequest(O2GValueMap valueMap)
@@ -73,7 +80,7 @@ namespace fxcore2
                 lastError = "A timeframe and a positive bar count are required";
                 return null;
             }
-            return new O2GRequest("MarketDataSnapshot:" + instrument + ":" + timeframe.ID);
+            return new O2GRequest("MarketDataSnapshot") { Instrument = instrument, Timeframe = timeframe, MaxBars = maxBars };
         }
 
         public void fillMarketDataSnapshotRequestTime(O2GRequest request, DateTime from, DateTime to, bool isIncludeWeekends, O2GCandleOpenPriceMode openPriceMode)

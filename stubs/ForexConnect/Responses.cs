@@ -1,5 +1,5 @@
 // Stand-in for the ForexConnect .NET API (fxcore2): responses, their readers and the table rows 073_FXCMVendor reads.
-// A response holds rows; each reader reads the rows of its kind.
+// A response holds rows; each reader reads the rows of its kind. Rows are records, so the server hands out copies.
 namespace fxcore2
 {
     public enum O2GResponseType { GetOffers, GetAccounts, GetOrders, GetTrades, GetClosedTrades, GetMessages, TablesUpdates, MarketDataSnapshot, CreateOrderResponse, SystemProperties }
@@ -98,7 +98,7 @@ namespace fxcore2
         private static bool Is(O2GResponse response, O2GResponseType type) => response?.Type == type;
     }
 
-    public class O2GAccountRow
+    public record O2GAccountRow
     {
         public string AccountID { get; set; }
         public string AccountName { get; set; }
@@ -116,7 +116,7 @@ namespace fxcore2
         public string LeverageProfileID { get; set; }
     }
 
-    public class O2GOfferRow
+    public record O2GOfferRow
     {
         public string OfferID { get; set; }
         public string Instrument { get; set; }
@@ -133,12 +133,13 @@ namespace fxcore2
         public DateTime Time { get; set; }
     }
 
-    public class O2GOrderRow
+    public record O2GOrderRow
     {
         public string OrderID { get; set; }
         public string AccountID { get; set; }
         public string OfferID { get; set; }
         public string ContingentOrderID { get; set; }
+        public string TradeID { get; set; }
         public string Type { get; set; }
         public string Status { get; set; }
         public DateTime StatusTime { get; set; }
@@ -152,7 +153,7 @@ namespace fxcore2
         public string RequestTXT { get; set; }
     }
 
-    public class O2GTradeRow
+    public record O2GTradeRow
     {
         public string TradeID { get; set; }
         public string AccountID { get; set; }
@@ -166,7 +167,7 @@ namespace fxcore2
         public double Commission { get; set; }
     }
 
-    public class O2GClosedTradeRow
+    public record O2GClosedTradeRow
     {
         public string AccountID { get; set; }
         public string OfferID { get; set; }

@@ -1,6 +1,8 @@
-// Stand-in for the ForexConnect .NET API (fxcore2): the transport, the session and its events. The broker's trading
-// server is not here, so a login is refused: the session reports Connecting, then LoginFailed and Disconnected, and
-// stays without login rules or request factory. Requests sent while not connected fail through RequestFailed.
+// Stand-in for the ForexConnect .NET API (fxcore2): the transport, the session and its events. A session logs in to
+// the in-process server (ForexConnectServer, O2GTransport.Server) with one of its users: the session reports
+// Connecting, then Connected with login rules and a request factory; a wrong user or password is refused (LoginFailed,
+// then Disconnected). Requests go to the server; their answers and the table updates come as events on a thread of
+// their own, in order. Requests sent while not connected fail through RequestFailed.
 namespace fxcore2
 {
     public static class O2GTransport
@@ -8,7 +10,10 @@ namespace fxcore2
         /// <summary>The application id sent with each login.</summary>
         public static string ApplicationID { get; set; }
 
-        public static O2GSession createSession() => new();
+        /// <summary>The server the sessions created from now on log in to.</summary>
+        public static ForexConnectServer Server { get; set; } = new();
+
+        public static O2GSession createSession() => new(Server);
     }
 
     public class SessionStatusEventArgs : EventArgs
@@ -45,8 +50,14 @@ namespace fxcore2
 
     public class O2GSession : IDisposable
     {
-        private O2GSessionStatusCode status = O2GSessionStatusCode.Disconnected;
+        private readonly ForexConnectServer server;
         private readonly O2GResponseReaderFactory readerFactory = new();
+        private O2GSessionStatusCode status = O2GSessionStatusCode.Disconnected;
+        private O2GLoginRules loginRules;
+        private O2GRequestFactory requestFactory;
+        private Task events = Task.CompletedTask;
+
+        internal O2GSession(ForexConnectServer server) => this.server = server;
 
         public event EventHandler<SessionStatusEventArgs> SessionStatusChanged;
         public event EventHandler<LoginFailedEventArgs> LoginFailed;
@@ -56,28 +67,29 @@ namespace fxcore2
 
         public O2GSessionStatusCode getSessionStatus() => status;
 
-        /// <summary>The login rules come from the server with a login; no login succeeds here, so there are none.</summary>
-        public O2GLoginRules getLoginRules() => null;
+        /// <summary>The login rules come with a login; null without one.</summary>
+        public O2GLoginRules getLoginRules() => loginRules;
 
-        /// <summary>Requests are made only for a logged-in session; no login succeeds here, so there is no factory.</summary>
-        public O2GRequestFactory getRequestFactory() => null;
+        /// <summary>Requests are made for a logged-in session; null without one.</summary>
+        public O2GRequestFactory getRequestFactory() => requestFactory;
 
         public O2GResponseReaderFactory getResponseReaderFactory() => readerFactory;
 
-        /// <summary>
-        /// Starts a login to the station <paramref name="connection"/> at <paramref name="url"/>. The broker's server
-        /// is not here, so no login can succeed: it is refused with an error naming the station and address.
-        /// </summary>
+        /// <summary>Logs in to the in-process server; the address and station are not used (no other server is here).</summary>
         public void login(string user, string password, string url, string connection)
         {
             if (status != O2GSessionStatusCode.Disconnected)
                 throw new InvalidOperationException("The session is already " + status);
             SetStatus(O2GSessionStatusCode.Connecting);
-            var error = string.IsNullOrEmpty(user) || string.IsNullOrEmpty(password)
-                ? "User name and password are required"
-                : $"Login refused: the trading server of station '{connection}' at {url} is not reachable";
-            LoginFailed?.Invoke(this, new LoginFailedEventArgs(error));
-            SetStatus(O2GSessionStatusCode.Disconnected);
+            if (!server.LogIn(this, user, password))
+            {
+                LoginFailed?.Invoke(this, new LoginFailedEventArgs("Wrong user name or password"));
+                SetStatus(O2GSessionStatusCode.Disconnected);
+                return;
+            }
+            loginRules = new O2GLoginRules(server.SystemProperties);
+            requestFactory = new O2GRequestFactory(server.Timeframes);
+            SetStatus(O2GSessionStatusCode.Connected);
         }
 
         public void logout()
@@ -85,19 +97,35 @@ namespace fxcore2
             if (status == O2GSessionStatusCode.Disconnected)
                 return;
             SetStatus(O2GSessionStatusCode.Disconnecting);
+            server.LogOut(this);
+            (loginRules, requestFactory) = (null, null);
             SetStatus(O2GSessionStatusCode.Disconnected);
         }
 
-        /// <summary>Sends a request; without a logged-in session it fails through RequestFailed.</summary>
+        /// <summary>Sends a request to the server; without a logged-in session it fails through RequestFailed.</summary>
         public void sendRequest(O2GRequest request)
         {
             if (request == null)
                 throw new ArgumentNullException(nameof(request));
             if (status != O2GSessionStatusCode.Connected)
-                RequestFailed?.Invoke(this, new RequestFailedEventArgs(request.RequestID, "The session is not connected"));
+                Failed(request.RequestID, "The session is not connected");
+            else
+                server.Handle(this, request);
         }
 
         public void Dispose() => logout();
+
+        internal void Completed(string requestId, O2GResponse response) => Raise(() => RequestCompleted?.Invoke(this, new RequestCompletedEventArgs(requestId, response)));
+
+        internal void Failed(string requestId, string error) => Raise(() => RequestFailed?.Invoke(this, new RequestFailedEventArgs(requestId, error)));
+
+        internal void Updated(O2GResponse updates) => Raise(() => TablesUpdates?.Invoke(this, new TablesUpdatesEventArgs(updates)));
+
+        private void Raise(Action action)
+        {
+            lock (readerFactory)
+                events = events.ContinueWith(_ => action(), TaskScheduler.Default);
+        }
 
         private void SetStatus(O2GSessionStatusCode value)
         {
@@ -106,17 +134,23 @@ namespace fxcore2
         }
     }
 
-    /// <summary>What the server sends with a login: tables loaded with it, system properties, trading settings.</summary>
+    /// <summary>What the server sends with a login: its system properties and trading settings. No table comes with it
+    /// here: each is refreshed by request.</summary>
     public class O2GLoginRules
     {
-        private readonly Dictionary<O2GTableType, O2GResponse> tables = new();
         private readonly O2GResponse systemProperties = new(O2GResponseType.SystemProperties);
         private readonly O2GTradingSettingsProvider tradingSettings = new();
         private readonly O2GPermissionChecker permissionChecker = new();
 
-        public bool isTableLoadedByDefault(O2GTableType type) => tables.ContainsKey(type);
+        internal O2GLoginRules(IDictionary<string, string> properties)
+        {
+            foreach (var property in properties)
+                systemProperties.Properties[property.Key] = property.Value;
+        }
 
-        public O2GResponse getTableRefreshResponse(O2GTableType type) => tables.TryGetValue(type, out var response) ? response : null;
+        public bool isTableLoadedByDefault(O2GTableType type) => false;
+
+        public O2GResponse getTableRefreshResponse(O2GTableType type) => null;
 
         public O2GResponse getSystemPropertiesResponse() => systemProperties;
 
