@@ -2,6 +2,7 @@ using SertificateValidatorShared;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 using HistoryGateway.Client.Business.Http;
+using HistoryGatewayServer;
 using ZalteVik.Misc;
 
 namespace ZalteVik.Tests;

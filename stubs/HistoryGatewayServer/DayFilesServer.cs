@@ -1,5 +1,6 @@
-// A small history cache server on 127.0.0.1 for the tests: "<folder>/" lists the day files as JSON, "<folder>/<name>"
-// returns a file's bytes (Brotli-compressed CSV). It counts the requests it serves by path.
+// Stands in for: the maker's history cache server (016's loaders and history vendor read it), on 127.0.0.1 for the
+// tests: "<folder>/" lists the day files as JSON, "<path>" returns a file's bytes (Brotli-compressed CSV: the day
+// files, the instruments master file). It counts the requests it serves by path.
 using System.Collections.Concurrent;
 using System.IO.Compression;
 using System.Net;
@@ -7,9 +8,9 @@ using System.Net.Sockets;
 using System.Text;
 using System.Text.Json;
 
-namespace ZalteVik.Tests;
+namespace HistoryGatewayServer;
 
-internal sealed class DayFilesServer : IDisposable
+public sealed class DayFilesServer : IDisposable
 {
     private readonly HttpListener listener = new();
     private readonly ConcurrentDictionary<string, (DateTime Day, byte[] Bytes)> files = new();
@@ -28,12 +29,14 @@ internal sealed class DayFilesServer : IDisposable
         _ = Task.Run(this.Serve);
     }
 
-    public void AddDay(string folder, DateTime day, string csv)
+    public void AddDay(string folder, DateTime day, string csv) => this.AddFile($"{folder}/{day:yyyyMMdd}", csv, day);
+
+    public void AddFile(string path, string csv, DateTime day = default)
     {
         using var ms = new MemoryStream();
         using (var brotli = new BrotliStream(ms, CompressionLevel.Fastest, true))
             brotli.Write(Encoding.UTF8.GetBytes(csv));
-        this.files[$"{folder}/{day:yyyyMMdd}"] = (day, ms.ToArray());
+        this.files[path] = (day, ms.ToArray());
     }
 
     private async Task Serve()
