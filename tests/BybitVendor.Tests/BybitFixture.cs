@@ -1,4 +1,6 @@
+using System.Reflection;
 using ExchangeServers;
+using HistoryGatewayServer;
 using TradingPlatform.BusinessLayer;
 
 namespace BybitVendor.Tests;
@@ -8,7 +10,8 @@ namespace BybitVendor.Tests;
 /// part), and one connected trading connection served by the vendor's trading implementation (BybitTradingTestVendor;
 /// the core never lists the parts' connections here, as that runs BybitVendor's guard). The connection's "REST URL"
 /// and "WS URL" settings point it at the server. The vendor's resource texts are not in the repository: its setting
-/// names are markers made from their names ("{connection}").
+/// names are markers made from their names ("{connection}"). A history cache server (stubs/HistoryGatewayServer) lists
+/// BTCUSDT_SPOT among its instruments for Bybit's feed (ETHUSDT_SPOT under another feed).
 /// </summary>
 public sealed class BybitFixture : IDisposable
 {
@@ -16,18 +19,27 @@ public sealed class BybitFixture : IDisposable
     public const string Secret = "test-secret";
 
     public BybitServer Server { get; } = new(ApiKey, Secret);
+    public DayFilesServer History { get; } = new();
+    public IList<SettingItem> HistoryVendorSettings { get; }
     public Connection Connection { get; }
 
     public BybitFixture()
     {
         AddInstruments(Server);
+        History.AddFile("instruments", "Id,Name,LocalId,FeedName\nH1,BTC/USDT,BTCUSDT_SPOT,{BybitFeedName} spot\nH2,ETH/USDT,ETHUSDT_SPOT,other feed\n");
         Server.SetBalance("BTC", 2);
 
-        // The implementation connects 064's external history source, which looks its vendor up among all the
-        // program's vendors; describing BybitVendor runs its guard and would end the test host. The core keeps the
-        // first list of vendors it makes: made before the parts are loaded, it is empty, so the history source finds
-        // no vendor and refuses (as it would anyway: its server is not here) and BybitVendor is never described.
-        _ = Core.Instance.Vendors.Vendors;
+        // The implementation connects 064's external history source, which looks its vendor (016's history vendor) up
+        // among all the program's vendors; describing BybitVendor runs its guard and would end the test host. The core
+        // keeps the first list of vendors it makes: it is made here from the history vendor alone, its gateway
+        // endpoint setting pointed at the history server. Its day files are cached under a fresh temp folder.
+        var temp = Path.Combine(Path.GetTempPath(), "BybitVendorTests-" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(temp);
+        Environment.SetEnvironmentVariable("TMPDIR", temp);
+        typeof(ConnectionsManager).GetField("vendorTypes", BindingFlags.NonPublic | BindingFlags.Instance)!
+            .SetValue(Core.Instance.Connections, new[] { typeof(ZalteVik.ZalteVik) });
+        HistoryVendorSettings = Core.Instance.Vendors.Vendors.Single().ConnectionParameters;
+        HistoryVendorSettings.GetItemByPath("AdditionalParametersGroup", "Gateway endpoint").Value = History.BaseUrl;
         Core.Instance.Initialize();
         Connection = CreateConnection(Server, ApiKey, Secret);
         var result = Connection.Connect();
@@ -69,6 +81,7 @@ public sealed class BybitFixture : IDisposable
     {
         Connection.Disconnect();
         Server.Dispose();
+        History.Dispose();
     }
 }
 
