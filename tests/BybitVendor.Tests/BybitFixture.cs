@@ -31,8 +31,8 @@ public sealed class BybitFixture : IDisposable
 
         // The implementation connects 064's external history source, which looks its vendor (016's history vendor) up
         // among all the program's vendors; describing BybitVendor runs its guard and would end the test host. The core
-        // keeps the first list of vendors it makes: it is made here from the history vendor alone, its gateway
-        // endpoint setting pointed at the history server. Its day files are cached under a fresh temp folder.
+        // keeps the first list of vendors it makes: it is made here from the history vendor alone (the vendor types
+        // it reads are set to that one before the parts are loaded), its gateway endpoint pointed at the history server. Its day files are cached under a fresh temp folder.
         var temp = Path.Combine(Path.GetTempPath(), "BybitVendorTests-" + Guid.NewGuid().ToString("N"));
         Directory.CreateDirectory(temp);
         Environment.SetEnvironmentVariable("TMPDIR", temp);
