@@ -11,5 +11,19 @@ namespace a
         internal static string 났() => "{났}";
         internal static string 낲() => "{낲}";
         internal static string 낡() => "{낡}";
+        internal static string 넎() => "{넎}";
+        internal static string 냤() => "{냤}";
+        internal static string 냡() => "{냡}";
+        internal static string 낙() => "{낙}";
+        internal static string 낗() => "{낗}";
+        internal static string 냕() => "{냕}";
+        internal static string 냀() => "{냀}";
+        internal static string 냞() => "{냞}";
+        internal static string 냼() => "{냼}";
+        internal static string 넄() => "{넄}";
+        internal static string 냮() => "{냮}";
+        internal static string 냴() => "{냴}";
+        internal static string 냖() => "{냖}";
+        internal static string 냄() => "{냄}";
     }
 }

@@ -1,4 +1,5 @@
-// The part's absent market-data models, enums, handler delegates and converter, written from their callers in
+// The part's absent market-data models (the market is the part's MarketInfo, joined in Trading.cs; the side is
+// JsonConvertors.cs'), enums, handler delegates and converter, written from their callers in
 // QuavaBexMarketDataVendor and the models of API/Models.
 using System.Text.Json.Serialization;
 using QuaroTro.API.Models;
@@ -7,20 +8,7 @@ using TradingPlatform.BusinessLayer;
 namespace QuaroTro.API
 {
     [JsonConverter(typeof(JsonStringEnumConverter))]
-    internal enum QuavaBexSide { Long, Short }
-
-    [JsonConverter(typeof(JsonStringEnumConverter))]
     internal enum QuavaBexProductType { Spot, Perpetual }
-
-    internal class QuavaBexMarket
-    {
-        [JsonPropertyName("id")] public string Id { get; set; }
-        [JsonPropertyName("base")] public string BaseCurrency { get; set; }
-        [JsonPropertyName("quote")] public string QuoteCurrency { get; set; }
-        [JsonPropertyName("product_type")] public QuavaBexProductType? ProductType { get; set; }
-        [JsonPropertyName("min_order")] public double? MinOrder { get; set; }
-        [JsonPropertyName("min_tick")] public double? MinTick { get; set; }
-    }
 
     /// <summary>A bar as the vendor reads it: the candle data of QuavaBexCandleData.</summary>
     internal class QuavaBexCandle : QuavaBexCandleData { }

@@ -86,7 +86,7 @@ namespace QuaroTro.API
             }
         }
 
-        internal bool Connect(CancellationToken token, out string error)
+        internal virtual bool Connect(CancellationToken token, out string error)
         {
             socket = new WebSocketApiClient(credentials.Ws);
             socket.DataReceived += OnData;
@@ -107,7 +107,7 @@ namespace QuaroTro.API
             return socket.Authorize(credentials.PublicJWT, token, out error);
         }
 
-        internal void Disconnect()
+        internal virtual void Disconnect()
         {
             socket?.Disconnect();
             channelMarkets.Clear();

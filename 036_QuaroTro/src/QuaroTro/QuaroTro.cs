@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace QuaroTro
 {
-    public class QuaroTro : Vendor
+    public partial class QuaroTro : Vendor
     {
         /// <summary>
         /// Runs once, before any member of this type is used. The process is closed unless both the

@@ -360,7 +360,7 @@ internal class RabbitLinkerWs : RabbitLinkerBase
 
             var parameters = request.GetParameters(false);
             using var postClient = CreateClient(request);
-            using var content = new StringContent(JsonSerializer.Serialize(parameters, SerializerOptions), Encoding.UTF8, RabbitStrings.JsonMediaType());
+            using var content = new StringContent(JsonSerializer.Serialize(parameters, SerializerOptions), Encoding.UTF8, System.Net.Mime.MediaTypeNames.Application.Json);
             using var message = new HttpRequestMessage(request.Method, request.Url) { Content = content };
             return postClient.SendAsync(message, token)?.Result;
         }, token, true);
@@ -372,9 +372,9 @@ internal class RabbitLinkerWs : RabbitLinkerBase
         // The signature expires 60 seconds after the platform's current UTC time. The same value
         // is signed and sent in the timestamp header, so both must come from this one variable.
         var expiration = Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixSeconds() + 60L;
-        client.DefaultRequestHeaders.Add(RabbitStrings.SignatureHeaderName(), request.Sign(expiration));
-        client.DefaultRequestHeaders.Add(RabbitStrings.ApiKeyHeaderName(), linker.ApiKey);
-        client.DefaultRequestHeaders.Add(RabbitStrings.TimestampHeaderName(), expiration.ToString());
+        client.DefaultRequestHeaders.Add(SignatureHeader, request.Sign(expiration));
+        client.DefaultRequestHeaders.Add(ApiKeyHeader, linker.ApiKey);
+        client.DefaultRequestHeaders.Add(TimestampHeader, expiration.ToString());
         return client;
     }
 

@@ -21,7 +21,7 @@ namespace 냂
 		internal static TradingPlatform.BusinessLayer.SymbolType ToSymbolType(this QuavaBexProductType t)
 		{
 			return t is QuavaBexProductType.Perpetual
-				? TradingPlatform.BusinessLayer.SymbolType.CryptoPerpetual
+				? TradingPlatform.BusinessLayer.SymbolType.DerivativeCurrencies
 				: throw new NotSupportedException($"{a.n.넎()}{t}");
 		}
 
@@ -138,7 +138,7 @@ namespace 냂
 			};
 		}
 
-		internal static bool TryGetBalanceHistoryType(this ReportType t, out RabbitBalanceHistoryType type)
+		internal static bool TryGetBalanceHistoryType(this MessageReportType t, out RabbitBalanceHistoryType type)
 		{
 			// Report type ids map to balance-history kinds, with 40 going to PnL and 50 to Fee;
 			// any other id yields Undefined and a false result, while the out value is still set.

@@ -16,7 +16,7 @@ namespace QuaroTro.API
 		/// Limit orders are the only type here that offers the post-only flag; every open-type
 		/// order also gets a comment field.
 		/// </summary>
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddPostOnly(orderSettings, false, 0);
@@ -32,7 +32,7 @@ namespace QuaroTro.API
 			this.SLTPPriceMeasurement = PriceMeasurement.Offset;
 		}
 
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddComment(orderSettings, null, 0);
@@ -73,7 +73,7 @@ namespace QuaroTro.API
 			this.SLTPPriceMeasurement = PriceMeasurement.Offset;
 		}
 
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddComment(orderSettings, null, 0);
@@ -118,7 +118,7 @@ namespace QuaroTro.API
 			this.SLTPPriceMeasurement = PriceMeasurement.Offset;
 		}
 
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddComment(orderSettings, null, 0);

@@ -9,7 +9,7 @@ using Account = TradingPlatform.BusinessLayer.Account;
 using ConnectionState = TradingPlatform.BusinessLayer.ConnectionState;
 using Side = TradingPlatform.BusinessLayer.Side;
 using QuaroTro.API.Extensions;
-using QuaroTro.API.Web.WebSockets;
+using QuavaBexTrade = QuaroTro.API.QuavaBexFillData;
 
 namespace QuaroTro.Integration
 {
@@ -259,7 +259,7 @@ namespace QuaroTro.Integration
 
 		public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
 		{
-			if (!MarketsBySymbolId.TryGetValue(parameters.Symbol.Id, out var value))
+			if (!markets.TryGetValue(parameters.Symbol.Id, out var value))
 			{
 				return TradingOperationResult.CreateError(parameters.RequestId, text.QuavaBexIntegration_ModifyOrder_Symbol_not_exist + parameters.Symbol.Id);
 			}
@@ -348,7 +348,7 @@ namespace QuaroTro.Integration
 
 		public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
 		{
-			if (!MarketsBySymbolId.TryGetValue(parameters.Order.Symbol.Id, out var value))
+			if (!markets.TryGetValue(parameters.Order.Symbol.Id, out var value))
 			{
 				return TradingOperationResult.CreateError(parameters.RequestId, text.QuavaBexIntegration_CancelOrder_Symbol_not_exist + parameters.Order.Symbol.Id);
 			}
@@ -386,7 +386,7 @@ namespace QuaroTro.Integration
 
 		private TradingOperationResult PlaceOrderInternal(PlaceOrderRequestParameters parameters, long requestId)
 		{
-			if (!MarketsBySymbolId.TryGetValue(parameters.SymbolId, out var market))
+			if (!markets.TryGetValue(parameters.SymbolId, out var market))
 			{
 				return TradingOperationResult.CreateError(requestId, text.QuavaBexIntegration_PlaceOrderInternal_Symbol_not_exist + parameters.SymbolId);
 			}
@@ -414,7 +414,7 @@ namespace QuaroTro.Integration
 			{
 				// A close order never uses post-only; the second argument to ConvertTimeInForce is
 				// forced to false.
-				requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.Create(market, parameters.Quantity, QuavaBexConverters.ConvertSide(parameters.Side), QuavaBexConverters.ConvertTimeInForce(parameters.TimeInForce, false));
+				requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateMarket(market, parameters.Quantity, QuavaBexConverters.ToQuavaBexSide(parameters.Side), QuavaBexConverters.ToQuavaBexTimeInForce(parameters.TimeInForce, false));
 			}
 			else if (orderTypeId == text.OrderType_Limit || orderTypeId == text.OrderType_TakeProfit || orderTypeId == text.OrderType_TakeProfitLimit)
 			{
@@ -424,11 +424,11 @@ namespace QuaroTro.Integration
 				if (parameters.PositionId != null)
 				{
 					bool isMarket = parameters.OrderTypeId != text.OrderType_TakeProfitLimit;
-					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateTakeProfitClosePosition(market, 1.0, parameters.Price, QuavaBexConverters.ConvertSide(parameters.Side), QuavaBexConverters.ConvertTimeInForce(parameters.TimeInForce, false), isMarket);
+					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateTakeProfit(market, 1.0, parameters.Price, QuavaBexConverters.ToQuavaBexSide(parameters.Side), QuavaBexConverters.ToQuavaBexTimeInForce(parameters.TimeInForce, false), !isMarket);
 				}
 				else
 				{
-					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateTakeProfit(market, parameters.Quantity, parameters.Price, QuavaBexConverters.ConvertSide(parameters.Side), QuavaBexConverters.ConvertTimeInForce(parameters.TimeInForce, value));
+					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateLimit(market, parameters.Quantity, parameters.Price, QuavaBexConverters.ToQuavaBexSide(parameters.Side), QuavaBexConverters.ToQuavaBexTimeInForce(parameters.TimeInForce, value));
 				}
 			}
 			else if (orderTypeId == text.OrderType_Stop || orderTypeId == text.OrderType_StopLoss || orderTypeId == text.OrderType_StopLossLimit)
@@ -436,16 +436,16 @@ namespace QuaroTro.Integration
 				if (parameters.PositionId != null)
 				{
 					bool isMarket = parameters.OrderTypeId != text.OrderType_StopLossLimit;
-					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateStopLossClosePosition(market, 1.0, parameters.TriggerPrice, QuavaBexConverters.ConvertSide(parameters.Side), QuavaBexConverters.ConvertTimeInForce(parameters.TimeInForce, false), isMarket);
+					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateStopLoss(market, 1.0, parameters.TriggerPrice, QuavaBexConverters.ToQuavaBexSide(parameters.Side), QuavaBexConverters.ToQuavaBexTimeInForce(parameters.TimeInForce, false), !isMarket);
 				}
 				else
 				{
-					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateStopLoss(market, parameters.Quantity, parameters.TriggerPrice, QuavaBexConverters.ConvertSide(parameters.Side), QuavaBexConverters.ConvertTimeInForce(parameters.TimeInForce, value));
+					requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateStopMarket(market, parameters.Quantity, parameters.TriggerPrice, QuavaBexConverters.ToQuavaBexSide(parameters.Side), QuavaBexConverters.ToQuavaBexTimeInForce(parameters.TimeInForce, value));
 				}
 			}
 			else if (orderTypeId == text.OrderType_StopLimit)
 			{
-				requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateTriggerLimitOrder(market, parameters.Quantity, parameters.TriggerPrice, parameters.Price, QuavaBexConverters.ConvertSide(parameters.Side), QuavaBexConverters.ConvertTimeInForce(parameters.TimeInForce, value));
+				requestInfoForNewOrder = QuavaBexPlaceOrderRequestInfo.CreateStopLimit(market, parameters.Quantity, parameters.TriggerPrice, parameters.Price, QuavaBexConverters.ToQuavaBexSide(parameters.Side), QuavaBexConverters.ToQuavaBexTimeInForce(parameters.TimeInForce, value));
 			}
 			else
 			{
@@ -496,7 +496,7 @@ namespace QuaroTro.Integration
 				for (int i = 0; i < parameters.SymbolIds.Length; i++)
 				{
 					string id = parameters.SymbolIds[i];
-					if (MarketsBySymbolId.TryGetValue(id, out var value))
+					if (markets.TryGetValue(id, out var value))
 					{
 						list2.AddRange(_service.GetTrades(value, parameters.From, parameters.To, cancellationToken, out errorMessage, delegate(float t)
 						{
@@ -580,10 +580,10 @@ namespace QuaroTro.Integration
 						PushMessage(mess);
 					}
 				}
-				else if (quavaBexOpenPosition.UpdateOnMessage(message, out var wasPositionPartialyClosed))
+				else if (quavaBexOpenPosition.State(message, out var wasPositionPartialyClosed))
 				{
-					// A partial close is sent as a close of the old position before the updated
-					// one is pushed again.
+					// A side change (the old position closed, one on the other side opened) is sent
+					// as a close of the old position before the updated one is pushed again.
 					if (wasPositionPartialyClosed)
 					{
 						PushMessage(new MessageClosePosition
@@ -663,7 +663,7 @@ namespace QuaroTro.Integration
 			{
 				foreach (KeyValuePair<string, double> item in balanceIncrements)
 				{
-					if (MarketsBySymbolId.TryGetValue(item.Key, out var value2) && TryGetMessageSymbol(value2, out var mess2))
+					if (markets.TryGetValue(item.Key, out var value2) && TryCreateSymbol(value2, out var mess2))
 					{
 						PushMessage(mess2);
 						PushMessage(MessageDealTicket.CreateInfoDealTicket(loc._(text.AccountDeposit_NotifyUserAboutAccountDeposit_Deposit, null, text.QuavaBexYAcTIntegration_Archived), string.Format(loc._(text.QuavaBexIntegration_OnAccountBalanceUpdate_Your_account_balance_by_symbol_id__0__increased_on__1_, null, text.QuavaBexYAcTIntegration_Archived), item.Key, item.Value)));
@@ -745,7 +745,7 @@ namespace QuaroTro.Integration
 			{
 				// The setting's Text holds the market id (set in TryGetMessageSymbol), and its
 				// value must be a double leverage.
-				if (string.IsNullOrEmpty(s.Text) || !(s.Value is double num) || !MarketsBySymbolId.TryGetValue(s.Text, out var value))
+				if (string.IsNullOrEmpty(s.Text) || !(s.Value is double num) || !markets.TryGetValue(s.Text, out var value))
 				{
 					return;
 				}
@@ -932,10 +932,10 @@ namespace QuaroTro.Integration
 			{
 				AccountId = rabbitTrade.AccountId.ToString(),
 				OrderId = rabbitTrade.Id,
-				Side = QuavaBexConverters.ConvertGetSide(rabbitTrade.Side.Value),
-				Status = QuavaBexConverters.ConvertStatus(rabbitTrade.Status.Value),
-				OrderTypeId = QuavaBexConverters.ConvertOrderType(rabbitTrade.OrderType.Value),
-				TimeInForce = QuavaBexConverters.ConvertTimeInForce(rabbitTrade.TimeInForce.Value),
+				Side = QuavaBexConverters.ToSide(rabbitTrade.Side.Value),
+				Status = QuavaBexConverters.ToOrderStatus(rabbitTrade.Status.Value),
+				OrderTypeId = QuavaBexConverters.ToOrderTypeId(rabbitTrade.OrderType.Value),
+				TimeInForce = QuavaBexConverters.ToTimeInForce(rabbitTrade.TimeInForce.Value),
 				TotalQuantity = rabbitTrade.InitSize.GetValueOrDefault(),
 				LastUpdateTime = rabbitTrade.Time,
 				FilledQuantity = rabbitTrade.TotalFilledSize.GetValueOrDefault(),
@@ -995,7 +995,7 @@ namespace QuaroTro.Integration
 				AccountId = quavaBexOpenPosition.AccountId.ToString(),
 				OpenPrice = quavaBexOpenPosition.EntryPrice.GetValueOrDefault(),
 				Quantity = quavaBexOpenPosition.Size.GetValueOrDefault(),
-				Side = QuavaBexConverters.ConvertGetSide(quavaBexOpenPosition.Side.Value),
+				Side = QuavaBexConverters.ToSide(quavaBexOpenPosition.Side.Value),
 				PositionId = quavaBexOpenPosition.Id,
 				LiquidationPrice = quavaBexOpenPosition.LiquidationPrice.GetValueOrDefault()
 			};
@@ -1009,7 +1009,7 @@ namespace QuaroTro.Integration
 				AccountId = rabbitTrade.AccountId.ToString(),
 				Price = rabbitTrade.Price.GetValueOrDefault(),
 				Quantity = rabbitTrade.Size.GetValueOrDefault(),
-				Side = QuavaBexConverters.ConvertGetSide(rabbitTrade.Side.Value),
+				Side = QuavaBexConverters.ToSide(rabbitTrade.Side.Value),
 				TradeId = rabbitTrade.Id,
 				Comment = rabbitTrade.ClientOrderId,
 				SymbolId = rabbitTrade.SymbolId,
@@ -1018,7 +1018,7 @@ namespace QuaroTro.Integration
 			};
 			if (rabbitTrade.OrderType.HasValue)
 			{
-				mess.OrderTypeId = QuavaBexConverters.ConvertOrderType(rabbitTrade.OrderType.Value);
+				mess.OrderTypeId = QuavaBexConverters.ToOrderTypeId(rabbitTrade.OrderType.Value);
 			}
 			if (rabbitTrade.Fee.HasValue)
 			{
@@ -1031,9 +1031,9 @@ namespace QuaroTro.Integration
 			return mess != null;
 		}
 
-		protected override bool TryGetMessageSymbol(QuavaBexMarket market, out MessageSymbol mess)
+		protected override bool TryCreateSymbol(QuavaBexMarket market, out MessageSymbol mess)
 		{
-			if (!base.TryGetMessageSymbol(market, out mess))
+			if (!base.TryCreateSymbol(market, out mess))
 			{
 				return false;
 			}
@@ -1073,10 +1073,12 @@ namespace QuaroTro.Integration
 			return mess != null;
 		}
 
-		protected override IBalanceCalculator GetBalanceCalculator(Symbol symbol, Account account)
+#if QUAVABEX_BALANCE_CALCULATOR
+		protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
 		{
 			return new QuavaBexIntegationBalanceCalculator(this);
 		}
+#endif
 
 		double? IPlatformDependentVendorIntegration.GetBalance(string accountId, string assetId)
 		{

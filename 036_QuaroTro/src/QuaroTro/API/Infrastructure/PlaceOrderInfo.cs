@@ -184,8 +184,8 @@ internal class PlaceOrderInfo : OrderInfoBase
         QuavaBexTimeInForce timeInForce,
         bool isMakerOnly = true)
     {
-        // Maker-only is the default; passing false selects the taker-only variant.
-        return new PlaceOrderInfo(syminfo, side) { SizePercent = sizePercent, TimeInForce = timeInForce, TriggerPrice = triggerPrice, OrderType = (isMakerOnly ? QuavaBexOrderType.Take_Profit_Maker_Only : QuavaBexOrderType.Take_Profit_Taker_Only) };
+        // Maker-only (the limit variant) is the default; passing false selects the market variant.
+        return new PlaceOrderInfo(syminfo, side) { SizePercent = sizePercent, TimeInForce = timeInForce, TriggerPrice = triggerPrice, OrderType = (isMakerOnly ? QuavaBexOrderType.TakeProfitLimit : QuavaBexOrderType.TakeProfit) };
     }
 
     internal static PlaceOrderInfo CreateStopLoss(
@@ -198,6 +198,6 @@ internal class PlaceOrderInfo : OrderInfoBase
     {
         // The single price argument is used as both limit and trigger, e.g. 95.5 gives Price 95.5
         // and TriggerPrice 95.5.
-        return new PlaceOrderInfo(info, side) { SizePercent = sizePercent, TimeInForce = timeInForce, Price = price, TriggerPrice = price, OrderType = (isMakerOnly ? QuavaBexOrderType.Stop_Maker_Only : QuavaBexOrderType.Stop_Taker_Only) };
+        return new PlaceOrderInfo(info, side) { SizePercent = sizePercent, TimeInForce = timeInForce, Price = price, TriggerPrice = price, OrderType = (isMakerOnly ? QuavaBexOrderType.StopLossLimit : QuavaBexOrderType.StopLoss) };
     }
 }

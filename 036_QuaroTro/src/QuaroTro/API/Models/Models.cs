@@ -65,7 +65,7 @@ namespace QuaroTro.API.Models // market data models
 
 namespace QuaroTro.API.Trading // order models
 {
-    internal class QuavaBexOrder : Models.QuavaBexObject
+    internal class QuavaBexOrder : Models.QuavaBexObject, IRabbitTimeItem
     {
         [JsonPropertyName("id")] public string Id { get; set; }
 
