@@ -3,10 +3,18 @@
 // the part, so these are the build's own (the ones its QuavaBexClient calls):
 // REST (answers {"result":…} or {"error":…}): GET /markets (the markets added), GET /markets/{id}/trades?start_time&
 // end_time (ms; the trades added in that range, newest first), GET /markets/{id}/candles?period&start_time&end_time
-// (s; candles added with that period in range, newest first). Any other GET is a private one whose signing is checked:
-// RBT-API-KEY must be its key and RBT-SIGNATURE "0x" + hex HMAC-SHA256 (key: the hex secret) of the SHA-256 of the
-// query parameters as received (sorted by name, "name=value" joined with '&') followed by RBT-TS; 200 or 401.
-// WebSocket /ws: the "{}" ping (echoed), {"id","connect":{"token"}} (accepted only with its token), {"id","subscribe"|
+// (s; candles added with that period in range, newest first). Any other request is a private one whose signing is
+// checked: RBT-API-KEY must be its key and RBT-SIGNATURE "0x" + hex HMAC-SHA256 (key: the hex secret) of the SHA-256 of
+// the parameters (GET: the query; else the JSON body plus method=the route and path=the verb), sorted by name as the
+// vendor sorts them, "name=value" joined with '&' (GET) or nothing, followed by RBT-TS; else 401.
+// The private routes and their parameter names are the vendor's hidden strings, so they are its markers ("{…}"), under
+// RestUrl: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
+// (place, amend, cancel; answers [order]), GET {FillsEndpoint}, DELETE {CancelAllEndpoint}; other signed GETs answer
+// "ok". A limit or stop order rests until Fill; a market order fills at once at the market's last price. Each change
+// is pushed, as {"data":{profile fields, orders, positions, fills}}, on "{AccountChannel}{ChannelSeparator}<profile id>"
+// (subscribable by a session authorised with the private token). One position per market (netted); closing part of it
+// adds the gain to the balance.
+// WebSocket /ws: the "{}" ping (echoed), {"id","connect":{"token"}} (accepted only with its tokens), {"id","subscribe"|
 // "unsubscribe":{"channel"}} (for an authorised session); Publish pushes {"push":{"channel","pub"}} to subscribers.
 using System.Globalization;
 using System.Security.Cryptography;
@@ -23,25 +31,28 @@ public class QuavaBexTestServer : LocalServer
     private readonly string token;
     private readonly string apiKey;
     private readonly string secretHex;
+    private readonly string privateToken;
     private readonly object locker = new();
     private readonly List<JsonObject> markets = new();
     private readonly List<(string Market, long TimeUs, JsonObject Trade)> trades = new();
     private readonly List<(string Market, string Period, long TimeS, JsonObject Candle)> candles = new();
 
-    public QuavaBexTestServer(string token, string apiKey = null, string secretHex = null)
+    public QuavaBexTestServer(string token, string apiKey = null, string secretHex = null, string privateToken = null)
     {
         this.token = token;
         this.apiKey = apiKey;
         this.secretHex = secretHex;
+        this.privateToken = privateToken;
     }
 
-    public string RestUrl => HttpUrl;
+    /// <summary>The REST base: the vendor appends the private routes (markers) to it as they are.</summary>
+    public string RestUrl => HttpUrl + "/";
     public string StreamUrl => WsUrl("/ws");
 
     public void AddMarket(string id, string baseAsset, string quoteAsset, string productType, double minOrder, double minTick)
     {
         lock (locker)
-            markets.Add(new JsonObject { ["id"] = id, ["base"] = baseAsset, ["quote"] = quoteAsset, ["product_type"] = productType, ["min_order"] = minOrder, ["min_tick"] = minTick });
+            markets.Add(new JsonObject { ["id"] = id, ["base_currency"] = baseAsset, ["quote_currency"] = quoteAsset, ["product_type"] = productType, ["min_order"] = minOrder, ["min_tick"] = minTick });
     }
 
     public void AddTrade(string market, string id, DateTime time, double price, double size, string takerSide)
@@ -109,14 +120,178 @@ public class QuavaBexTestServer : LocalServer
             }
             return new(404, "{\"error\":\"not found\"}");
         }
-        if (request.Method != "GET" || apiKey == null || request.Header("RBT-API-KEY") != apiKey)
+        if (apiKey == null || request.Header("RBT-API-KEY") != apiKey)
             return new(401, "{\"error\":\"unauthorized\"}");
-        var toSign = string.Join("&", query.OrderBy(p => p.Key, StringComparer.Ordinal).Select(p => p.Key + "=" + p.Value))
-            + request.Header("RBT-TS");
+        var route = Uri.UnescapeDataString(request.Path.TrimStart('/'));
+        var get = request.Method == "GET";
+        var p = get
+            ? query.ToDictionary(q => Uri.UnescapeDataString(q.Key), q => q.Value)
+            : JsonNode.Parse(request.Body)!.AsObject().ToDictionary(e => e.Key, e => e.Value!.GetValueKind() == System.Text.Json.JsonValueKind.Number
+                ? e.Value.GetValue<double>().ToString(CultureInfo.InvariantCulture) : (string)e.Value);
+        var signed = new Dictionary<string, string>(p);
+        if (!get)
+            (signed["method"], signed["path"]) = (route, request.Method);
+        // as the vendor's parameter set sorts (the default string comparer)
+        var toSign = string.Join(get ? "&" : "", signed.OrderBy(e => e.Key).Select(e => e.Key + "=" + e.Value)) + request.Header("RBT-TS");
         var hash = HMACSHA256.HashData(Convert.FromHexString(secretHex), SHA256.HashData(Encoding.UTF8.GetBytes(toSign)));
-        return "0x" + Convert.ToHexString(hash).ToLowerInvariant() == request.Header("RBT-SIGNATURE")
-            ? Result("ok")
-            : new(401, "{\"error\":\"invalid signature\"}");
+        if ("0x" + Convert.ToHexString(hash).ToLowerInvariant() != request.Header("RBT-SIGNATURE"))
+            return new(401, "{\"error\":\"invalid signature\"}");
+        lock (locker)
+        {
+            switch (request.Method, route)
+            {
+                case ("GET", PROFILE): return Result(new JsonArray(Profile(orders.Values, positions.Values, null)));
+                case ("POST", ORDERS): return Place(p);
+                case ("PUT", ORDERS): return Amend(p);
+                case ("DELETE", ORDERS): return Cancel(p.GetValueOrDefault(ORDER_ID));
+                case ("GET", FILLS): return Result(new JsonArray(fills.Where(f => !p.TryGetValue(SYMBOL, out var m) || (string)f["market_id"] == m).Select(f => f.DeepClone()).ToArray()));
+                case ("DELETE", CANCEL_ALL):
+                    foreach (var id in orders.Keys.ToArray())
+                        Cancel(id);
+                    return new(200, "{\"success\":true}");
+                case ("GET", _): return Result("ok");
+                default: return Refuse("not found");
+            }
+        }
+    }
+
+    private const string PROFILE = "{ProfileEndpoint}", ORDERS = "{OrdersEndpoint}", FILLS = "{FillsEndpoint}", CANCEL_ALL = "{CancelAllEndpoint}";
+    private const string SYMBOL = "{SymbolParameter}", ORDER_ID = "{OrderIdParameter}", PRICE = "{PriceParameter}", TRIGGER = "{TriggerPriceParameter}", SIZE = "{SizeParameter}";
+    public const long ProfileId = 42;
+    private readonly Dictionary<string, JsonObject> orders = new();
+    private readonly Dictionary<string, JsonObject> positions = new();
+    private readonly List<JsonObject> fills = new();
+    private readonly Dictionary<string, double> lastPrices = new();
+    private double balance = 1000;
+    private long sequence;
+
+    public double Balance { get { lock (locker) return balance; } }
+
+    /// <summary>The price market orders of the market fill at.</summary>
+    public void SetLastPrice(string market, double price) { lock (locker) lastPrices[market] = price; }
+
+    private static HttpResponseData Refuse(string error) => new(400, new JsonObject { ["success"] = false, ["error"] = error }.ToJsonString());
+
+    private static long NowUs() => DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() * 1000;
+
+    private static double? Number(IReadOnlyDictionary<string, string> p, string name) => p.TryGetValue(name, out var v) ? double.Parse(v, CultureInfo.InvariantCulture) : null;
+
+    private JsonObject Profile(IEnumerable<JsonObject> changedOrders, IEnumerable<JsonObject> changedPositions, IEnumerable<JsonObject> newFills) => new()
+    {
+        ["id"] = ProfileId, ["profile_type"] = "cross", ["status"] = "active", ["balance"] = balance, ["withdrawable_balance"] = balance, ["account_equity"] = balance,
+        ["leverage"] = new JsonObject(), ["orders"] = new JsonArray(changedOrders.Select(o => (JsonNode)o.DeepClone()).ToArray()),
+        ["positions"] = new JsonArray(changedPositions.Select(o => (JsonNode)o.DeepClone()).ToArray()),
+        ["fills"] = new JsonArray((newFills ?? Array.Empty<JsonObject>()).Select(o => (JsonNode)o.DeepClone()).ToArray())
+    };
+
+    private void Push(JsonObject order, JsonObject position = null, JsonObject fill = null) =>
+        Publish("{AccountChannel}{ChannelSeparator}" + ProfileId, new JsonObject
+        {
+            ["data"] = Profile(new[] { order }, position == null ? Array.Empty<JsonObject>() : new[] { position }, fill == null ? null : new[] { fill })
+        });
+
+    private HttpResponseData Place(IReadOnlyDictionary<string, string> p)
+    {
+        var market = markets.FirstOrDefault(m => (string)m["id"] == p.GetValueOrDefault(SYMBOL));
+        if (market == null)
+            return Refuse("unknown market");
+        var size = Number(p, SIZE) ?? 0;
+        if (size < (double)market["min_order"]!)
+            return Refuse("size below the minimum order");
+        var type = p.GetValueOrDefault("{OrderTypeParameter}");
+        var marketId = (string)market["id"];
+        if (type == "market" && !lastPrices.ContainsKey(marketId))
+            return Refuse("no price to fill at");
+        var order = new JsonObject
+        {
+            ["id"] = "o" + ++sequence, ["client_order_id"] = p.GetValueOrDefault("{ClientOrderIdParameter}"), ["market_id"] = marketId, ["profile_id"] = ProfileId,
+            ["order_type"] = type, ["price"] = Number(p, PRICE), ["trigger_price"] = Number(p, TRIGGER), ["initial_size"] = size, ["size"] = size,
+            ["total_filled_size"] = 0d, ["side"] = p.GetValueOrDefault("{SideParameter}"), ["status"] = "open",
+            ["time_in_force"] = p.GetValueOrDefault("{TimeInForceParameter}"), ["timestamp"] = NowUs()
+        };
+        var answer = (JsonObject)order.DeepClone();
+        if (type == "market")
+            FillOrder(order, lastPrices[marketId]);
+        else
+        {
+            orders[(string)order["id"]] = order;
+            Push(order);
+        }
+        return Result(new JsonArray(answer));
+    }
+
+    private HttpResponseData Amend(IReadOnlyDictionary<string, string> p)
+    {
+        if (!orders.TryGetValue(p.GetValueOrDefault(ORDER_ID) ?? string.Empty, out var order))
+            return Refuse("order not found");
+        foreach (var (name, field) in new[] { (PRICE, "price"), (TRIGGER, "trigger_price"), (SIZE, "size") })
+            if (Number(p, name) is double value)
+                order[field] = value;
+        order["updated_at"] = NowUs();
+        Push(order);
+        return Result(new JsonArray(order.DeepClone()));
+    }
+
+    private HttpResponseData Cancel(string id)
+    {
+        if (id == null || !orders.Remove(id, out var order))
+            return Refuse("order not found");
+        order["status"] = "canceled";
+        order["updated_at"] = NowUs();
+        Push(order);
+        return Result(new JsonArray(order.DeepClone()));
+    }
+
+    /// <summary>Fills the resting order in full at the price; false if no such order rests.</summary>
+    public bool Fill(string orderId, double price)
+    {
+        lock (locker)
+        {
+            if (!orders.Remove(orderId, out var order))
+                return false;
+            FillOrder(order, price);
+            return true;
+        }
+    }
+
+    private void FillOrder(JsonObject order, double price)
+    {
+        var market = (string)order["market_id"];
+        var size = (double)order["size"]!;
+        var sign = (string)order["side"] == "long" ? 1 : -1;
+        order["status"] = "closed";
+        order["total_filled_size"] = size;
+        order["updated_at"] = NowUs();
+        lastPrices[market] = price;
+        var fill = new JsonObject
+        {
+            ["trade_id"] = "f" + ++sequence, ["order_id"] = order["id"]!.DeepClone(), ["market_id"] = market, ["client_order_id"] = order["client_order_id"]?.DeepClone(),
+            ["profile_id"] = ProfileId, ["price"] = price, ["size"] = size, ["side"] = order["side"]!.DeepClone(), ["fee"] = 0d, ["is_maker"] = (string)order["order_type"] != "market",
+            ["timestamp"] = NowUs()
+        };
+        fills.Add(fill);
+        if (!positions.TryGetValue(market, out var position))
+            position = new JsonObject { ["id"] = "p-" + market, ["market_id"] = market, ["profile_id"] = ProfileId, ["size"] = 0d, ["side"] = order["side"]!.DeepClone(), ["entry_price"] = price };
+        var held = (double)position["size"]! * ((string)position["side"] == "long" ? 1 : -1);
+        var entry = (double)position["entry_price"]!;
+        var after = held + sign * size;
+        if (held == 0 || Math.Sign(held) == sign)
+            entry = (Math.Abs(held) * entry + size * price) / (Math.Abs(held) + size);
+        else
+        {
+            balance += Math.Min(Math.Abs(held), size) * (price - entry) * Math.Sign(held);
+            if (Math.Sign(after) == sign)
+                entry = price;
+        }
+        position["size"] = Math.Abs(after);
+        position["entry_price"] = entry;
+        if (after != 0)
+            position["side"] = after > 0 ? "long" : "short";
+        if (after == 0)
+            positions.Remove(market);
+        else
+            positions[market] = position;
+        Push(order, position, fill);
     }
 
     protected override void OnMessage(WebSocketSession session, string text)
@@ -130,9 +305,9 @@ public class QuavaBexTestServer : LocalServer
         var id = (long)message["id"]!;
         if (message["connect"] is JsonObject connect)
         {
-            if ((string)connect["token"] == token)
+            if ((string)connect["token"] is string given && (given == token || given == privateToken))
             {
-                session.State[AUTHORISED] = true;
+                session.State[AUTHORISED] = given == privateToken;
                 session.Send(new JsonObject { ["id"] = id, ["connect"] = new JsonObject { ["client"] = Guid.NewGuid().ToString(), ["version"] = "1.0", ["ping"] = 25, ["pong"] = true } }.ToJsonString());
             }
             else
@@ -146,6 +321,11 @@ public class QuavaBexTestServer : LocalServer
         if (!session.State.ContainsKey(AUTHORISED))
         {
             session.Send(new JsonObject { ["id"] = id, ["Error"] = "unauthorized" }.ToJsonString());
+            return;
+        }
+        if ((string)(subscribe ?? unsubscribe)["channel"] is string channel && channel.StartsWith("{AccountChannel}") && !(bool)session.State[AUTHORISED])
+        {
+            session.Send(new JsonObject { ["id"] = id, ["Error"] = "private channel" }.ToJsonString());
             return;
         }
         lock (Channels(session))

@@ -16,7 +16,7 @@ public class QuaroTroVendorTests
 
     private static QuavaBexTestServer Server()
     {
-        var server = new QuavaBexTestServer(Token);
+        var server = new QuavaBexTestServer(Token, "key", "00ff", "private-jwt");
         server.AddMarket("BTC-USD", "BTC", "USD", "spot", 0.001, 0.5);
         return server;
     }

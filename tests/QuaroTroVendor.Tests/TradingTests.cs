@@ -1,0 +1,115 @@
+using QuaroTroServer;
+using TradingPlatform.BusinessLayer;
+
+namespace QuaroTroVendor.Tests;
+
+/// <summary>One local exchange (a BTC-USD perpetual, a 1000 USD profile) and one core connection to it through the vendor
+/// behind QuaroTro's guard; the tests share them, one at a time.</summary>
+public sealed class QuaroTroTradingFixture : IDisposable
+{
+    public QuavaBexTestServer Server { get; } = new("public-jwt", "key", "00ff", "private-jwt");
+    public Connection Connection { get; }
+
+    public QuaroTroTradingFixture()
+    {
+        Server.AddMarket("BTC-USD", "BTC", "USD", "perpetual", 0.001, 0.5);
+        Core.Instance.Initialize();
+        Connection = BehindGuardQuaroTro.CreateConnection(Server.RestUrl, Server.StreamUrl, "key", "00ff", "public-jwt", "private-jwt");
+        var result = Connection.Connect();
+        Assert.True(result.Success, result.Message);
+    }
+
+    public Account Account => Connection.BusinessObjects.GetAccount(QuavaBexTestServer.ProfileId.ToString());
+
+    public double UsdBalance
+    {
+        get
+        {
+            var balances = ((CryptoAccount)Account).Balances;
+            lock (balances)
+                return balances.Single(b => b.AssetId == "USD").TotalBalance;
+        }
+    }
+
+    public static void WaitFor(Func<bool> condition, string what) => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(20)), "Timed out waiting for " + what);
+
+    public TradingOperationResult PlaceLimit(Side side, double price, double quantity) => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+    {
+        Symbol = Connection.BusinessObjects.GetSymbol("BTC-USD"), Account = Account, Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity, TimeInForce = TimeInForce.GTC
+    });
+
+    public void Dispose()
+    {
+        Connection.Disconnect();
+        Server.Dispose();
+    }
+}
+
+[CollectionDefinition(Name)]
+public sealed class QuaroTroTradingCollection : ICollectionFixture<QuaroTroTradingFixture>
+{
+    public const string Name = "QuaroTro trading";
+}
+
+[Collection(QuaroTroTradingCollection.Name)]
+public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
+{
+    private Order WaitForOrder(string id)
+    {
+        QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetOrderById(id, fixture.Connection.Id) != null, "the order from the private stream");
+        return Core.Instance.GetOrderById(id, fixture.Connection.Id);
+    }
+
+    // accounts and balances: the profile arrives as the account with its USD balance
+    [Fact]
+    public void Connect_ProfileArrivesAsAccountWithBalance()
+    {
+        Assert.Equal(fixture.Server.Balance, fixture.Account.Balance);
+        Assert.Equal(fixture.Server.Balance, fixture.UsdBalance);
+    }
+
+    // place, listed via the private stream, fill becomes a trade and a position, closing it flattens and the gain reaches the balance
+    [Fact]
+    public void LimitOrder_ListedThenFilled_ClosePositionFlattensAndBooksTheGain()
+    {
+        var placed = fixture.PlaceLimit(Side.Buy, 100, 0.5);
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        var order = WaitForOrder(placed.OrderId);
+        Assert.Equal((100d, 0.5, Side.Buy), (order.Price, order.TotalQuantity, order.Side));
+
+        var before = fixture.Server.Balance;
+        Assert.True(fixture.Server.Fill(placed.OrderId, 100));
+        QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null
+            && fixture.Connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId)
+            && Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) != null, "the fill, its trade and the position");
+        var position = Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id);
+        Assert.Equal((Side.Buy, 0.5, 100d), (position.Side, position.Quantity, position.OpenPrice));
+
+        fixture.Server.SetLastPrice("BTC-USD", 110);
+        var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
+        Assert.Equal(TradingOperationResultStatus.Success, closed.Status);
+        QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) == null, "the position to close");
+        Assert.Equal(before + 5, fixture.Server.Balance);
+        QuaroTroTradingFixture.WaitFor(() => fixture.UsdBalance == before + 5, "the balance from the private stream");
+    }
+
+    // cancel: the exchange's cancel arrives via the private stream and the order leaves
+    [Fact]
+    public void LimitOrder_Cancelled_Leaves()
+    {
+        var placed = fixture.PlaceLimit(Side.Sell, 150, 0.01);
+        var order = WaitForOrder(placed.OrderId);
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the order to leave");
+    }
+
+    // error path: an order the exchange refuses is refused with its message and nothing is listed
+    [Fact]
+    public void OrderBelowMinimum_RefusedWithTheExchangesMessage()
+    {
+        var refused = fixture.PlaceLimit(Side.Buy, 100, 0.0001);
+        Assert.Equal(TradingOperationResultStatus.Failure, refused.Status);
+        Assert.Equal("size below the minimum order", refused.Message);
+    }
+}
