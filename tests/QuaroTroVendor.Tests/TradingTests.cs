@@ -33,9 +33,10 @@ public sealed class QuaroTroTradingFixture : IDisposable
 
     public static void WaitFor(Func<bool> condition, string what) => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(20)), "Timed out waiting for " + what);
 
-    public TradingOperationResult PlaceLimit(Side side, double price, double quantity) => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+    public TradingOperationResult PlaceLimit(Side side, double price, double quantity, IList<SettingItem> form = null) => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
     {
-        Symbol = Connection.BusinessObjects.GetSymbol("BTC-USD"), Account = Account, Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity, TimeInForce = TimeInForce.GTC
+        Symbol = Connection.BusinessObjects.GetSymbol("BTC-USD"), Account = Account, Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity, TimeInForce = TimeInForce.GTC,
+        AdditionalParameters = form ?? new List<SettingItem>()
     });
 
     public void Dispose()
@@ -102,6 +103,17 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
         var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
         QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the order to leave");
+    }
+
+    // order comment: the limit form's comment goes out as the client order id and comes back as the order's comment (the
+    // setting was once made under the post-only setting's name, so it was never read)
+    [Fact]
+    public void LimitOrder_FormComment_BecomesTheOrdersComment()
+    {
+        var form = new QuaroTro.API.QuavaBexLimitOrderType(TimeInForce.GTC).GetOrderSettings(null, null);
+        form.Single(s => s.Name == "Comment").Value = "note-1";
+        var placed = fixture.PlaceLimit(Side.Buy, 90, 0.01, form);
+        Assert.Equal("note-1", WaitForOrder(placed.OrderId).Comment);
     }
 
     // error path: an order the exchange refuses is refused with its message and nothing is listed

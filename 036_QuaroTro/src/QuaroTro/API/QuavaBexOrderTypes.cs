@@ -45,14 +45,10 @@ namespace QuaroTro.API
 		internal const string PostOnlyName = "Post-Only";
 		internal const string CommentName = "Comment";
 
-		/// <summary>
-		/// The setting is created under the post-only name with only its displayed text set to
-		/// "Comment", so code looking settings up by name finds it under "Post-Only".
-		/// </summary>
 		internal static void AddComment(IList<SettingItem> settings, string comment = null, int groupId = 0)
 		{
 			IList<SettingItem> list = settings;
-			SettingItemString val = new SettingItemString(PostOnlyName, comment ?? string.Empty, groupId);
+			SettingItemString val = new SettingItemString(CommentName, comment ?? string.Empty, groupId);
 			val.Text = loc._(CommentName);
 			list.Add(val);
 		}
