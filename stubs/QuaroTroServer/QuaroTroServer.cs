@@ -9,7 +9,8 @@
 // vendor sorts them, "name=value" joined with '&' (GET) or nothing, followed by RBT-TS; else 401.
 // The private routes and their parameter names are the vendor's hidden strings, so they are its markers ("{…}"), under
 // RestUrl: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
-// (place, amend, cancel; answers [order]), GET {FillsEndpoint}, DELETE {CancelAllEndpoint}; other signed GETs answer
+// (place, amend, cancel; answers [order]), GET {OrdersEndpoint} and {FillsEndpoint} (the orders and fills
+// timed in range, paged), DELETE {CancelAllEndpoint}; other signed GETs answer
 // "ok". A limit or stop order rests until Fill; a market order fills at once at the market's last price. Each change
 // is pushed, as {"data":{profile fields, orders, positions, fills}}, on "{AccountChannel}{ChannelSeparator}<profile id>"
 // (subscribable by a session authorised with the private token). One position per market (netted); closing part of it
@@ -144,7 +145,8 @@ public class QuavaBexTestServer : LocalServer
                 case ("POST", ORDERS): return Place(p);
                 case ("PUT", ORDERS): return Amend(p);
                 case ("DELETE", ORDERS): return Cancel(p.GetValueOrDefault(ORDER_ID));
-                case ("GET", FILLS): return Result(new JsonArray(fills.Where(f => !p.TryGetValue(SYMBOL, out var m) || (string)f["market_id"] == m).Select(f => f.DeepClone()).ToArray()));
+                case ("GET", FILLS): return InRange(fills.Where(f => !p.TryGetValue(SYMBOL, out var m) || (string)f["market_id"] == m), p);
+                case ("GET", ORDERS): return InRange(history, p);
                 case ("DELETE", CANCEL_ALL):
                     foreach (var id in orders.Keys.ToArray())
                         Cancel(id);
@@ -161,6 +163,7 @@ public class QuavaBexTestServer : LocalServer
     private readonly Dictionary<string, JsonObject> orders = new();
     private readonly Dictionary<string, JsonObject> positions = new();
     private readonly List<JsonObject> fills = new();
+    private readonly List<JsonObject> history = new();
     private readonly Dictionary<string, double> lastPrices = new();
     private double balance = 1000;
     private long sequence;
@@ -169,6 +172,15 @@ public class QuavaBexTestServer : LocalServer
 
     /// <summary>The price market orders of the market fill at.</summary>
     public void SetLastPrice(string market, double price) { lock (locker) lastPrices[market] = price; }
+
+    /// <summary>The items timed within the request's start and end (µs), one page of them.</summary>
+    private static HttpResponseData InRange(IEnumerable<JsonObject> items, IReadOnlyDictionary<string, string> p)
+    {
+        long from = (long)(Number(p, "{StartTimeParameter}") ?? 0), to = (long)(Number(p, "{EndTimeParameter}") ?? long.MaxValue);
+        int limit = (int)(Number(p, "{LimitParameter}") ?? 1000), page = (int)(Number(p, "{PageParameter}") ?? 0);
+        return Result(new JsonArray(items.Where(i => (long)i["timestamp"]! >= from && (long)i["timestamp"]! <= to)
+            .Skip(page * limit).Take(limit).Select(i => i.DeepClone()).ToArray()));
+    }
 
     private static HttpResponseData Refuse(string error) => new(400, new JsonObject { ["success"] = false, ["error"] = error }.ToJsonString());
 
@@ -210,6 +222,7 @@ public class QuavaBexTestServer : LocalServer
             ["time_in_force"] = p.GetValueOrDefault("{TimeInForceParameter}"), ["timestamp"] = NowUs()
         };
         var answer = (JsonObject)order.DeepClone();
+        history.Add(order);
         if (type == "market")
             FillOrder(order, lastPrices[marketId]);
         else

@@ -17,7 +17,10 @@ public sealed class QuaroTroTradingFixture : IDisposable
         Connection = BehindGuardQuaroTro.CreateConnection(Server.RestUrl, Server.StreamUrl, "key", "00ff", "public-jwt", "private-jwt");
         var result = Connection.Connect();
         Assert.True(result.Success, result.Message);
+        ConnectedUsdBalance = UsdBalance;
     }
+
+    public double ConnectedUsdBalance { get; }
 
     public Account Account => Connection.BusinessObjects.GetAccount(QuavaBexTestServer.ProfileId.ToString());
 
@@ -65,8 +68,7 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
     [Fact]
     public void Connect_ProfileArrivesAsAccountWithBalance()
     {
-        Assert.Equal(fixture.Server.Balance, fixture.Account.Balance);
-        Assert.Equal(fixture.Server.Balance, fixture.UsdBalance);
+        Assert.Equal((1000d, 1000d), (fixture.Account.Balance, fixture.ConnectedUsdBalance));
     }
 
     // place, listed via the private stream, fill becomes a trade and a position, closing it flattens and the gain reaches the balance
@@ -103,6 +105,31 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
         var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
         QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the order to leave");
+    }
+
+    // amend: the new price goes to the exchange and the order comes back with it via the private stream
+    [Fact]
+    public void LimitOrder_Modified_ComesBackWithTheNewPrice()
+    {
+        var placed = fixture.PlaceLimit(Side.Buy, 80, 0.02);
+        var modified = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters(WaitForOrder(placed.OrderId)) { Price = 85 });
+        Assert.Equal(TradingOperationResultStatus.Success, modified.Status);
+        QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id)?.Price == 85, "the amended order");
+    }
+
+    // trades and orders history: a filled order's fill and the order are read back from the exchange
+    [Fact]
+    public void History_ListsTheFillAndTheFilledOrder()
+    {
+        var from = DateTime.UtcNow.AddMinutes(-1);
+        var placed = fixture.PlaceLimit(Side.Sell, 120, 0.03);
+        WaitForOrder(placed.OrderId);
+        Assert.True(fixture.Server.Fill(placed.OrderId, 120));
+        var to = DateTime.UtcNow.AddMinutes(1);
+        var trade = Assert.Single(fixture.Connection.GetTrades(new TradesHistoryRequestParameters { From = from, To = to, CancellationToken = CancellationToken.None }), t => t.OrderId == placed.OrderId);
+        Assert.Equal((120d, 0.03, Side.Sell), (trade.Price, trade.Quantity, trade.Side));
+        Assert.Contains(fixture.Connection.GetOrdersHistory(new OrdersHistoryRequestParameters { From = from, To = to, CancellationToken = CancellationToken.None }), o => o.Id == placed.OrderId);
+        Assert.True(fixture.Server.Fill(fixture.PlaceLimit(Side.Buy, 120, 0.03).OrderId, 120));
     }
 
     // order comment: the limit form's comment goes out as the client order id and comes back as the order's comment (the
