@@ -132,6 +132,17 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
         Assert.True(fixture.Server.Fill(fixture.PlaceLimit(Side.Buy, 120, 0.03).OrderId, 120));
     }
 
+    // cancel all: the account's cancel-all request cancels every resting order, each leaving via the private stream
+    [Fact]
+    public void CancelAllOnAccount_EveryOrderLeaves()
+    {
+        var ids = new[] { fixture.PlaceLimit(Side.Buy, 70, 0.01).OrderId, fixture.PlaceLimit(Side.Sell, 170, 0.01).OrderId };
+        foreach (var id in ids)
+            WaitForOrder(id);
+        Core.Instance.SendCustomRequest(fixture.Connection.Id, new CancelAllOpenOrdersRequests.CancelAllOpenOrdersOnAccountRequest { AccountId = fixture.Account.Id });
+        QuaroTroTradingFixture.WaitFor(() => ids.All(id => Core.Instance.GetOrderById(id, fixture.Connection.Id) == null), "the orders to leave");
+    }
+
     // order comment: the limit form's comment goes out as the client order id and comes back as the order's comment (the
     // setting was once made under the post-only setting's name, so it was never read)
     [Fact]
