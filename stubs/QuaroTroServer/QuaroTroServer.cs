@@ -10,7 +10,7 @@
 // The private routes and their parameter names are the vendor's hidden strings, so they are its markers ("{…}"), under
 // RestUrl: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
 // (place, amend, cancel; answers [order]), GET {OrdersEndpoint} and {FillsEndpoint} (the orders and fills
-// timed in range, paged), DELETE {CancelAllEndpoint}; other signed GETs answer
+// timed in range, paged), GET {BalanceOperationsEndpoint} (the operations of the type in range), DELETE {CancelAllEndpoint}; other signed GETs answer
 // "ok". A limit or stop order rests until Fill; a market order fills at once at the market's last price. Each change
 // is pushed, as {"data":{profile fields, orders, positions, fills}}, on "{AccountChannel}{ChannelSeparator}<profile id>"
 // (subscribable by a session authorised with the private token). One position per market (netted); closing part of it
@@ -147,6 +147,7 @@ public class QuavaBexTestServer : LocalServer
                 case ("DELETE", ORDERS): return Cancel(p.GetValueOrDefault(ORDER_ID));
                 case ("GET", FILLS): return InRange(fills.Where(f => !p.TryGetValue(SYMBOL, out var m) || (string)f["market_id"] == m), p);
                 case ("GET", ORDERS): return InRange(history, p);
+                case ("GET", "{BalanceOperationsEndpoint}"): return InRange(operations.Where(o => (string)o["ops_type"] == p.GetValueOrDefault("{OperationTypesParameter}")), p);
                 case ("DELETE", CANCEL_ALL):
                     foreach (var id in orders.Keys.ToArray())
                         Cancel(id);
@@ -164,11 +165,26 @@ public class QuavaBexTestServer : LocalServer
     private readonly Dictionary<string, JsonObject> positions = new();
     private readonly List<JsonObject> fills = new();
     private readonly List<JsonObject> history = new();
+    private readonly List<JsonObject> operations = new();
     private readonly Dictionary<string, double> lastPrices = new();
     private double balance = 1000;
     private long sequence;
 
     public double Balance { get { lock (locker) return balance; } }
+
+    /// <summary>A balance operation (deposit, withdraw, fee, funding, pnl) of the amount at the time; the balance takes it.</summary>
+    public void AddOperation(string type, double amount, DateTime time)
+    {
+        lock (locker)
+        {
+            balance += amount;
+            operations.Add(new JsonObject
+            {
+                ["id"] = "b" + ++sequence, ["ops_id2"] = "x" + sequence, ["ops_type"] = type, ["profile_id"] = ProfileId, ["status"] = "success", ["amount"] = amount,
+                ["wallet"] = "main", ["timestamp"] = new DateTimeOffset(time).ToUnixTimeMilliseconds() * 1000
+            });
+        }
+    }
 
     /// <summary>The price market orders of the market fill at.</summary>
     public void SetLastPrice(string market, double price) { lock (locker) lastPrices[market] = price; }
@@ -292,7 +308,9 @@ public class QuavaBexTestServer : LocalServer
             entry = (Math.Abs(held) * entry + size * price) / (Math.Abs(held) + size);
         else
         {
-            balance += Math.Min(Math.Abs(held), size) * (price - entry) * Math.Sign(held);
+            var gain = Math.Min(Math.Abs(held), size) * (price - entry) * Math.Sign(held);
+            balance += gain;
+            operations.Add(new JsonObject { ["id"] = "b" + ++sequence, ["ops_type"] = "pnl", ["profile_id"] = ProfileId, ["status"] = "success", ["amount"] = gain, ["timestamp"] = NowUs() });
             if (Math.Sign(after) == sign)
                 entry = price;
         }

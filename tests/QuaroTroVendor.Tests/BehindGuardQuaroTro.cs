@@ -72,6 +72,8 @@ public sealed class BehindGuardQuaroTro : Vendor
     public override HistoryMetadata GetHistoryMetadata(CancellationToken token) => vendor.GetHistoryMetadata(token);
     public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters) => vendor.LoadHistory(requestParameters);
     public override void SendCustomRequest(RequestParameters parameters) => vendor.SendCustomRequest(parameters);
+    public override IList<MessageReportType> GetReportsMetaData(CancellationToken token) => vendor.GetReportsMetaData(token);
+    public override Report GenerateReport(ReportRequestParameters reportRequestParameters) => vendor.GenerateReport(reportRequestParameters);
     public override TradesHistoryMetadata GetTradesMetadata() => vendor.GetTradesMetadata();
     public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => vendor.GetTrades(parameters);
     public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => vendor.GetOrdersHistory(parameters);

@@ -143,6 +143,22 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
         QuaroTroTradingFixture.WaitFor(() => ids.All(id => Core.Instance.GetOrderById(id, fixture.Connection.Id) == null), "the orders to leave");
     }
 
+    // balance reports: the deposit report lists the exchange's deposits of the chosen period, nothing else
+    [Fact]
+    public void DepositReport_ListsTheDepositsOfThePeriod()
+    {
+        var t0 = new DateTime(2026, 3, 1, 0, 0, 0, DateTimeKind.Utc);
+        fixture.Server.AddOperation("deposit", 250, t0.AddHours(1));
+        fixture.Server.AddOperation("deposit", 40, t0.AddDays(-1));
+        fixture.Server.AddOperation("withdraw", -10, t0.AddHours(2));
+        var type = fixture.Connection.BusinessObjects.ReportTypes.Single(r => r.Id == 10);
+        type.Settings[0].Value = t0;
+        type.Settings[1].Value = t0.AddDays(1);
+        var report = Core.Instance.GetReport(new ReportRequestParameters { ReportType = type, CancellationToken = CancellationToken.None });
+        var row = Assert.Single(report.Rows);
+        Assert.Equal((t0.AddHours(1), 250d), ((DateTime)row.Values[2], (double)row.Values[9]));
+    }
+
     // order comment: the limit form's comment goes out as the client order id and comes back as the order's comment (the
     // setting was once made under the post-only setting's name, so it was never read)
     [Fact]
