@@ -159,6 +159,18 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
         Assert.Equal((t0.AddHours(1), 250d), ((DateTime)row.Values[2], (double)row.Values[9]));
     }
 
+    // the fees report lists the fee operations (it once asked for the PnL ones, its id mapped as the points report's)
+    [Fact]
+    public void FeesReport_ListsTheFees()
+    {
+        var t0 = new DateTime(2026, 4, 1, 0, 0, 0, DateTimeKind.Utc);
+        fixture.Server.AddOperation("fee", -1.5, t0.AddHours(1));
+        var type = fixture.Connection.BusinessObjects.ReportTypes.Single(r => r.Id == 40);
+        (type.Settings[0].Value, type.Settings[1].Value) = (t0, t0.AddDays(1));
+        var report = Core.Instance.GetReport(new ReportRequestParameters { ReportType = type, CancellationToken = CancellationToken.None });
+        Assert.Equal(-1.5, (double)Assert.Single(report.Rows).Values[9]);
+    }
+
     // order comment: the limit form's comment goes out as the client order id and comes back as the order's comment (the
     // setting was once made under the post-only setting's name, so it was never read)
     [Fact]

@@ -140,15 +140,15 @@ namespace 냂
 
 		internal static bool TryGetBalanceHistoryType(this MessageReportType t, out RabbitBalanceHistoryType type)
 		{
-			// Report type ids map to balance-history kinds, with 40 going to PnL and 50 to Fee;
-			// any other id yields Undefined and a false result, while the out value is still set.
+			// Report type ids map to balance-history kinds (as the reports are named: 40 fees, 50
+			// points, the PnL); any other id yields Undefined and a false result, while the out value is still set.
 			return (int)(type = t.Id switch
 			{
 				10 => RabbitBalanceHistoryType.Deposit,
 				20 => RabbitBalanceHistoryType.Withdraw,
 				30 => RabbitBalanceHistoryType.Funding,
-				50 => RabbitBalanceHistoryType.Fee,
-				40 => RabbitBalanceHistoryType.PnL,
+				40 => RabbitBalanceHistoryType.Fee,
+				50 => RabbitBalanceHistoryType.PnL,
 				_ => RabbitBalanceHistoryType.Undefined
 			}) is not (int)RabbitBalanceHistoryType.Undefined;
 		}
