@@ -21,23 +21,33 @@ public class QuaroTroVendorTests
         return server;
     }
 
-    private static QuaroTroInternal Connected(QuavaBexTestServer server, ConcurrentQueue<Message> messages = null, string token = Token)
+    /// <summary>QuaroTroInternal as QuaroTro.Connect creates it, connected. WebSocket4Net's OpenAsync now and then never
+    /// completes an open (its connect stays Connecting; the part's client gives up as cancelled after 10 s): such a
+    /// connect is tried again with a new vendor.</summary>
+    private static QuaroTroInternal Connected(QuavaBexTestServer server, out ConnectionResult result, ConcurrentQueue<Message> messages = null, string token = Token)
     {
-        var vendor = new QuaroTroInternal(new Credentials(VendorCredentialsProvider.CreateTestnet("key", "00ff", "QuavaBex", token, "private-jwt")
-            with { Rest = server.RestUrl, Ws = server.StreamUrl }));
-        if (messages != null)
-            vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
-        return vendor;
+        for (var attempt = 1; ; attempt++)
+        {
+            var vendor = new QuaroTroInternal(new Credentials(VendorCredentialsProvider.CreateTestnet("key", "00ff", "QuavaBex", token, "private-jwt")
+                with { Rest = server.RestUrl, Ws = server.StreamUrl }));
+            result = vendor.Connect(new ConnectRequestParameters { CancellationToken = CancellationToken.None });
+            if (result.Success || attempt == 3 || result.Message != OpenHung)
+            {
+                if (messages != null)
+                    vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
+                return vendor;
+            }
+            vendor.Disconnect();
+        }
     }
 
-    private static ConnectionResult Connect(Vendor vendor) => vendor.Connect(new ConnectRequestParameters { CancellationToken = CancellationToken.None });
+    internal static readonly string OpenHung = new OperationCanceledException().Message;
 
     [Fact]
     public void Connect_LoadsMarketsAsSymbols()
     {
         using var server = Server();
-        var vendor = Connected(server);
-        var result = Connect(vendor);
+        var vendor = Connected(server, out var result);
         Assert.True(result.Success, result.Message);
         Assert.Equal(PingEnum.Connected, vendor.Ping().State);
         var symbol = Assert.Single(vendor.GetSymbols(CancellationToken.None));
@@ -50,7 +60,7 @@ public class QuaroTroVendorTests
     public void Connect_WrongToken_FailsWithServerError()
     {
         using var server = Server();
-        var result = Connect(Connected(server, token: "other"));
+        Connected(server, out var result, token: "other");
         Assert.False(result.Success);
         Assert.Equal("invalid token", result.Message);
     }
@@ -60,8 +70,7 @@ public class QuaroTroVendorTests
     {
         using var server = Server();
         var messages = new ConcurrentQueue<Message>();
-        var vendor = Connected(server, messages);
-        Connect(vendor);
+        var vendor = Connected(server, out _, messages);
         vendor.OnConnected(CancellationToken.None);
         vendor.SubscribeSymbol(new SubscribeQuotesParameters("BTC-USD", SubscribeQuoteType.Last) { CancellationToken = CancellationToken.None });
         var trade = new JsonObject { ["id"] = "t1", ["price"] = 101.5, ["size"] = 2.0, ["timestamp"] = 1_700_000_000_000_000L, ["taker_side"] = "short" };
@@ -79,8 +88,7 @@ public class QuaroTroVendorTests
     {
         using var server = Server();
         var messages = new ConcurrentQueue<Message>();
-        var vendor = Connected(server, messages);
-        Connect(vendor);
+        var vendor = Connected(server, out _, messages);
         vendor.OnConnected(CancellationToken.None);
         vendor.SubscribeSymbol(new SubscribeQuotesParameters("BTC-USD", SubscribeQuoteType.Level2) { CancellationToken = CancellationToken.None });
         var book = JsonNode.Parse("{\"timestamp\":1700000000000000,\"sequence\":1,\"bids\":[[100,1],[99,0]],\"asks\":[[101,3]]}");
@@ -103,8 +111,7 @@ public class QuaroTroVendorTests
         var t0 = new DateTime(2026, 1, 1, 0, 0, 0, DateTimeKind.Utc);
         for (var h = 0; h < 3; h++)
             server.AddCandle("BTC-USD", "3600", t0.AddHours(h), 10 + h, 12 + h, 9 + h, 11 + h, 5);
-        var vendor = Connected(server);
-        Connect(vendor);
+        var vendor = Connected(server, out _);
         var bars = vendor.LoadHistory(new HistoryRequestParameters
         {
             SymbolId = "BTC-USD", Aggregation = new HistoryAggregationTime(Period.HOUR1), FromTime = t0, ToTime = t0.AddHours(2), CancellationToken = CancellationToken.None
@@ -120,8 +127,7 @@ public class QuaroTroVendorTests
         var t0 = new DateTime(2026, 1, 1, 0, 0, 0, DateTimeKind.Utc);
         server.AddTrade("BTC-USD", "a", t0, 100, 1, "long");
         server.AddTrade("BTC-USD", "b", t0, 101, 1, "short");
-        var vendor = Connected(server);
-        Connect(vendor);
+        var vendor = Connected(server, out _);
         var ticks = vendor.LoadHistory(new HistoryRequestParameters
         {
             SymbolId = "BTC-USD", Aggregation = new HistoryAggregationTick(HistoryType.Last), FromTime = t0, ToTime = t0.AddMinutes(1), CancellationToken = CancellationToken.None

@@ -14,9 +14,16 @@ public sealed class QuaroTroTradingFixture : IDisposable
     {
         Server.AddMarket("BTC-USD", "BTC", "USD", "perpetual", 0.001, 0.5);
         Core.Instance.Initialize();
-        Connection = BehindGuardQuaroTro.CreateConnection(Server.RestUrl, Server.StreamUrl, "key", "00ff", "public-jwt", "private-jwt");
-        var result = Connection.Connect();
-        Assert.True(result.Success, result.Message);
+        // tried again where the WebSocket library's open hung (see QuaroTroVendorTests.Connected)
+        for (var attempt = 1; ; attempt++)
+        {
+            Connection = BehindGuardQuaroTro.CreateConnection(Server.RestUrl, Server.StreamUrl, "key", "00ff", "public-jwt", "private-jwt");
+            var result = Connection.Connect();
+            if (result.Success)
+                break;
+            Core.Instance.Connections.RemoveConnection(Connection);
+            Assert.True(attempt < 3 && result.Message == QuaroTroVendorTests.OpenHung, result.Message);
+        }
         ConnectedUsdBalance = UsdBalance;
     }
 
