@@ -99,6 +99,8 @@ namespace QuaroTro.API
         internal static string OperationTypesParameter() => "{OperationTypesParameter}";
         internal static string AccountChannel() => "{AccountChannel}";
         internal static string ChannelSeparator() => "{ChannelSeparator}";
+        // a marker in a media type's form (the request content takes no other)
+        internal static string JsonMediaType() => "marker/JsonMediaType";
     }
 
     /// <summary>A signed private request: the part's QuavaBexPrivateRequestBuilder under the linker's names.</summary>

@@ -360,7 +360,7 @@ internal class RabbitLinkerWs : RabbitLinkerBase
 
             var parameters = request.GetParameters(false);
             using var postClient = CreateClient(request);
-            using var content = new StringContent(JsonSerializer.Serialize(parameters, SerializerOptions), Encoding.UTF8, System.Net.Mime.MediaTypeNames.Application.Json);
+            using var content = new StringContent(JsonSerializer.Serialize(parameters, SerializerOptions), Encoding.UTF8, RabbitStrings.JsonMediaType());
             using var message = new HttpRequestMessage(request.Method, request.Url) { Content = content };
             return postClient.SendAsync(message, token)?.Result;
         }, token, true);
