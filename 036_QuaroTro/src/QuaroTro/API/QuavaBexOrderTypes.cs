@@ -16,7 +16,7 @@ namespace QuaroTro.API
 		/// Limit orders are the only type here that offers the post-only flag; every open-type
 		/// order also gets a comment field.
 		/// </summary>
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddPostOnly(orderSettings, false, 0);
@@ -32,7 +32,7 @@ namespace QuaroTro.API
 			this.SLTPPriceMeasurement = PriceMeasurement.Offset;
 		}
 
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddComment(orderSettings, null, 0);
@@ -45,14 +45,10 @@ namespace QuaroTro.API
 		internal const string PostOnlyName = "Post-Only";
 		internal const string CommentName = "Comment";
 
-		/// <summary>
-		/// The setting is created under the post-only name with only its displayed text set to
-		/// "Comment", so code looking settings up by name finds it under "Post-Only".
-		/// </summary>
 		internal static void AddComment(IList<SettingItem> settings, string comment = null, int groupId = 0)
 		{
 			IList<SettingItem> list = settings;
-			SettingItemString val = new SettingItemString(PostOnlyName, comment ?? string.Empty, groupId);
+			SettingItemString val = new SettingItemString(CommentName, comment ?? string.Empty, groupId);
 			val.Text = loc._(CommentName);
 			list.Add(val);
 		}
@@ -73,7 +69,7 @@ namespace QuaroTro.API
 			this.SLTPPriceMeasurement = PriceMeasurement.Offset;
 		}
 
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddComment(orderSettings, null, 0);
@@ -118,7 +114,7 @@ namespace QuaroTro.API
 			this.SLTPPriceMeasurement = PriceMeasurement.Offset;
 		}
 
-		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			IList<SettingItem> orderSettings = base.GetOrderSettings(parameters, formatSettings);
 			QuavaBexOrderSettings.AddComment(orderSettings, null, 0);
