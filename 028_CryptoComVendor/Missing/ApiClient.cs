@@ -1,4 +1,5 @@
 global using ClientSettings = CryptoComVendor.Protocol.V2.ClientSettings;
+global using 넌냺 = CryptoComVendor.Protocol.V2.ClientSettings;
 using System.Net.Http;
 using System.Security.Cryptography.X509Certificates;
 using CryptoComVendor.Api.Connection;

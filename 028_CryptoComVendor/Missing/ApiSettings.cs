@@ -6,6 +6,16 @@ namespace CryptoComVendor.Protocol.V2
     /// </summary>
     internal class ClientSettings
     {
+        public ClientSettings() { }
+
+        /// <summary>The form CryptoComConsts builds its (hidden) addresses in.</summary>
+        public ClientSettings(string restUrl, string userWebsocketUrl, string marketWebsocketUrl)
+        {
+            RestUrl = restUrl;
+            UserWebsocketUrl = userWebsocketUrl;
+            MarketWebsocketUrl = marketWebsocketUrl;
+        }
+
         public string RestUrl { get; set; }
         /// <summary>The market-data WebSocket (public channels) the part's Clients/ open.</summary>
         public string MarketWebsocketUrl { get; set; }

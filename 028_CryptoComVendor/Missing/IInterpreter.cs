@@ -32,12 +32,16 @@ namespace CryptoComVendor.Protocol.V2
         }
     }
 
-    /// <summary>A symbol of one market client.</summary>
-    internal class ExchangeSymbol
+    /// <summary>A symbol of one market client (the trading vendor's 냶넌: its requests read the id).</summary>
+    internal class ExchangeSymbol : 냶.냶넌
     {
         public string Id { get; set; }
         public string Base { get; set; }
         public string Quote { get; set; }
+        public string BaseCurrency => Base;
+        public string QuoteCurrency => Quote;
+        public double? PriceTickSize { get; set; }
+        public bool IsIndex { get; set; }
     }
 
     /// <summary>A market client that trades (the type GetClient hands back).</summary>

@@ -31,7 +31,11 @@ namespace CryptoComVendor.Protocol.V2
             try
             {
                 foreach (JToken item in api.GetInstruments(connectRequestParameters.CancellationToken))
-                    symbols[(string)item["id"]] = new ExchangeSymbol { Id = (string)item["id"], Base = (string)item["base"], Quote = (string)item["quote"] };
+                    symbols[(string)item["id"]] = new ExchangeSymbol
+                    {
+                        Id = (string)item["id"], Base = (string)item["base"], Quote = (string)item["quote"],
+                        PriceTickSize = (double?)item["tick_size"], IsIndex = (bool?)item["is_index"] ?? false,
+                    };
                 if (stream == null)
                 {
                     stream = createStream(api.Settings);

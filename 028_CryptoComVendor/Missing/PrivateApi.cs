@@ -14,6 +14,9 @@ namespace CryptoComVendor.Protocol.V2
     {
         private readonly string apiKey, secret;
 
+        internal string ApiKey => apiKey;
+        internal string Secret => secret;
+
         public PrivateApi(string apiKey, string secret, ClientSettings settings) : base(settings)
         {
             this.apiKey = apiKey;

@@ -50,9 +50,4 @@ namespace CryptoComVendor.Protocol.V2
 
         protected override VendorSymbol StreamSymbol(string id) => new SpotSymbol(id);
     }
-
-    internal class DerivativeTradingClient : TradingClient
-    {
-        public DerivativeTradingClient(DerivativePrivateApi api) : base(api, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
-    }
 }

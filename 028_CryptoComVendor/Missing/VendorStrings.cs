@@ -7,7 +7,8 @@ namespace CryptoComVendor
     internal static class VendorStrings
     {
         internal static string AccountAsset() => "{AccountAsset}";
-        internal static string AccountName() => "{AccountName}";
+        // The account the trading vendor stamps its balances, positions, orders and trades with (a.o.넊).
+        internal static string AccountName() => a.o.넊();
         internal static string ApiKeySetting() => "{ApiKeySetting}";
         internal static string ApiKeyText() => "{ApiKeyText}";
         internal static string AuthenticationGroup() => "{AuthenticationGroup}";

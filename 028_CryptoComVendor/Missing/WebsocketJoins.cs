@@ -21,15 +21,6 @@ namespace CryptoComVendor.API.Connection
         internal const string OnMessageMethodName = "OnWebSocketMessage";
     }
 
-    /// <summary>The empty string CryptoComWebsocket passes as the socket's subprotocol, origin and user agent.</summary>
-    internal static class Helpers
-    {
-        internal static class String
-        {
-            internal const string Empty = "";
-        }
-    }
-
     /// <summary>A request on the socket: id, method, its parameters and a nonce.</summary>
     internal class WsRequest<T>
     {
@@ -67,9 +58,18 @@ namespace CryptoComVendor.API.Connection
 
 }
 
-namespace CryptoComVendor.API.Entities
+namespace CryptoComVendor.API
 {
-    // CryptoComWebsocket imports this namespace; its entities (left out, older generation) are not built.
+    /// <summary>The empty string CryptoComWebsocket passes as the socket's subprotocol, origin and user agent, and
+    /// the two-digit lower-case hex format EncryptionUtils writes a byte in.</summary>
+    internal static class Helpers
+    {
+        internal static class String
+        {
+            internal const string Empty = "";
+            internal const string ByteFormat = "{0:x2}";
+        }
+    }
 }
 
 namespace Clients

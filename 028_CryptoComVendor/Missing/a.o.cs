@@ -39,5 +39,42 @@ namespace a
         internal static string 넅() => "{넅}";
         internal static string 넍() => "{넍}";
         internal static string 널() => "{널}";
+        // used by the trading vendor (냶냖), its order requests, results and converters
+        internal static string 넊() => "{넊}";
+        internal static string 낽() => "{낽}";
+        internal static string 냹() => "{냹}";
+        internal static string 낒낢() => "{낒낢}";
+        internal static string 낒낚() => "{낒낚}";
+        internal static string 낒냸() => "{낒냸}";
+        internal static string 낙() => "{낙}";
+        internal static string 낗() => "{낗}";
+        internal static string 냺() => "{냺}";
+        internal static string 냕() => "{냕}";
+        internal static string 냀() => "{냀}";
+        internal static string 냫() => "{냫}";
+        internal static string 낒낸() => "{낒낸}";
+        internal static string 넀() => "{넀}";
+        internal static string 낒낕() => "{낒낕}";
+        internal static string 낒낶() => "{낒낶}";
+        internal static string 냮() => "{냮}";
+        internal static string 냣() => "{냣}";
+        internal static string 넎() => "{넎}";
+        internal static string 냤() => "{냤}";
+        internal static string 냡() => "{냡}";
+        internal static string 냞() => "{냞}";
+        internal static string 냼() => "{냼}";
+        internal static string 넄() => "{넄}";
+        internal static string 냎() => "{냎}";
+        internal static string 낰() => "{낰}";
+        internal static string 낣() => "{낣}";
+        internal static string 냯() => "{냯}";
+        internal static string 냬() => "{냬}";
+        internal static string 납() => "{납}";
+        internal static string 낷() => "{낷}";
+        internal static string 냂() => "{냂}";
+        internal static string 낤() => "{낤}";
+        internal static string 난() => "{난}";
+        internal static string 냭() => "{냭}";
+        internal static string 너() => "{너}";
     }
 }

@@ -10,6 +10,8 @@ using 넌;
 
 namespace 냶
 {
+    using Core = TradingPlatform.BusinessLayer.Core;
+
     class 냶냖 : 냶난, 냶낣
     {
         private 냶납 account;

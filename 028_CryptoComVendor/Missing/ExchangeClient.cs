@@ -1,0 +1,178 @@
+using CryptoComVendor.Api.Connection;
+using CryptoComVendor.Api.Constants;
+using CryptoComVendor.API.Common;
+using CryptoComVendor.API.Connection;
+using CryptoComVendor.API.Entities;
+using CryptoComVendor.Protocol.V2;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using 넌;
+
+namespace 냶
+{
+    /// <summary>
+    /// The exchange client of the trading vendor 냶냖 (written from its calls): the account, orders, positions,
+    /// trades and order history through the market's signed REST calls (PrivateApi), and the user stream: a
+    /// CryptoComWebsocket on the settings' user address, authorised with a SignedRequest (HMAC of method + id + key +
+    /// nonce, EncryptionUtils) and subscribed to the user.order, user.trade, user.balance and user.positions
+    /// channels, whose pushes go to the handlers the vendor adds.
+    /// </summary>
+    internal class 냶냴
+    {
+        private static readonly JsonSerializer serializer = JsonSerializer.Create(new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore });
+        private readonly PrivateApi api;
+        private CryptoComWebsocket socket;
+        private SignedRequest auth;
+        private TaskCompletionSource<JObject> authReply;
+        private Action<냶납> accountUpdated;
+        private Action<냶낙> orderUpdated;
+        private Action<냶냂> tradeReceived;
+        private Action<넌냛> positionUpdated;
+
+        public 냶냴(PrivateApi api) => this.api = api;
+
+        internal PublicApi Api => api;
+
+        /// <summary>Opens and authorises the user stream and subscribes its channels (none where no user address is set).</summary>
+        internal bool Connect(CancellationToken token, out string error)
+        {
+            error = null;
+            if (string.IsNullOrEmpty(api.Settings.UserWebsocketUrl))
+                return true;
+            authReply = new TaskCompletionSource<JObject>();
+            socket = new CryptoComWebsocket(api.Settings.UserWebsocketUrl);
+            socket.OnMessage += OnMessage;
+            if (!socket.Connect(token, out error))
+                return false;
+            auth = new SignedRequest { Method = CryptoComWSMethods.AuthMethodName, ApiKey = api.ApiKey };
+            auth.Sig = EncryptionUtils.SignHmacSHA256(api.Secret, auth.Method + auth.Id + api.ApiKey + auth.Nonce);
+            socket.Send(JsonConvert.SerializeObject(auth));
+            if (!authReply.Task.Wait(TimeSpan.FromSeconds(60), token))
+                return false;
+            var reply = authReply.Task.Result;
+            if ((int?)reply["code"] != 0)
+            {
+                error = (string)reply["message"];
+                return false;
+            }
+            socket.Subscribe(new WsParams { Channels = new[] { CryptoComWSChannels.UserOrder, CryptoComWSChannels.UserTrade, CryptoComWSChannels.UserBalance, CryptoComWSChannels.UserPositions } });
+            return true;
+        }
+
+        internal void Disconnect() => socket?.Close();
+
+        private void OnMessage(string method, JObject message)
+        {
+            if (method == CryptoComWSMethods.AuthMethodName && (long?)message["id"] == auth?.Id)
+                authReply?.TrySetResult(message);
+            if (method != CryptoComWSMethods.WsSubscribeMethodName || message["result"] is not JObject result || result["data"] is not JArray data)
+                return;
+            switch ((string)result["channel"])
+            {
+                case CryptoComWSChannels.UserOrder:
+                    foreach (var order in data.ToObject<냶낙[]>())
+                        orderUpdated?.Invoke(order);
+                    break;
+                case CryptoComWSChannels.UserTrade:
+                    foreach (var trade in data.ToObject<냶냂[]>())
+                        tradeReceived?.Invoke(trade);
+                    break;
+                case CryptoComWSChannels.UserBalance:
+                    foreach (var account in data.ToObject<냶납[]>())
+                        accountUpdated?.Invoke(account);
+                    break;
+                case CryptoComWSChannels.UserPositions:
+                    foreach (var position in data.ToObject<넌냛[]>())
+                        positionUpdated?.Invoke(position);
+                    break;
+            }
+        }
+
+        internal void 낿(Action<냶납> handler) => accountUpdated += handler;
+        internal void 낿(Action<냶낙> handler) => orderUpdated += handler;
+        internal void 낿(Action<냶냂> handler) => tradeReceived += handler;
+        internal void 낿(Action<넌냛> handler) => positionUpdated += handler;
+        internal void 낒(Action<냶납> handler) => accountUpdated -= handler;
+        internal void 낒(Action<냶낙> handler) => orderUpdated -= handler;
+        internal void 낒(Action<냶냂> handler) => tradeReceived -= handler;
+        internal void 낒(Action<넌냛> handler) => positionUpdated -= handler;
+
+        /// <summary>The account's balances (private/get-account-summary).</summary>
+        internal 냶납[] 낒(CancellationToken token, out string error) =>
+            Items(Call<AccountList>(CryptoComWSMethods.AccountRequestMethod, new { }, token), r => r.Accounts, out error);
+
+        /// <summary>The open orders (private/get-open-orders).</summary>
+        internal 냶낙[] 낭(CancellationToken token, out string error) =>
+            Items(Call<OrderList>(CryptoComWSMethods.OpenOrdersRequestMethod, new { }, token), r => r.Orders, out error);
+
+        /// <summary>The positions (private/get-positions).</summary>
+        internal 넌냛[] 넌(CancellationToken token, out string error) =>
+            Items(Call<PositionList>(CryptoComWSMethods.GetPositionsRequestMethod, new { }, token), r => r.Positions, out error);
+
+        /// <summary>A page of the user's trades in [from, to] (ms), newest first (private/get-trades).</summary>
+        internal 냶냂[] 낿(long from, long to, int pageSize, CancellationToken token, out string error) =>
+            Items(Call<UserTradesResponse<냶냂>>(CryptoComWSMethods.Trades_GetMethodName, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.TradesList, out error);
+
+        /// <summary>A page of the order history in [from, to] (ms), newest first (private/get-order-history).</summary>
+        internal 냶낙[] 낒(long from, long to, int pageSize, CancellationToken token, out string error) =>
+            Items(Call<OrderList>(CryptoComWSMethods.OrderHistoryRequestMethod, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.Orders, out error);
+
+        /// <summary>The symbol's tickers (public REST).</summary>
+        internal CryptoComTicker[] 낒(냶넌 symbol, CancellationToken token, out string error)
+        {
+            error = null;
+            return api.GetTickers(symbol.Id, token).ToObject<CryptoComTicker[]>();
+        }
+
+        internal OrderResult 낿(넌냒 request, CancellationToken token) => Order(CryptoComWSMethods.Order_CreateMethodName, request.Request, token);
+
+        internal OrderResult 낿(넌넊 request, CancellationToken token) => Order(CryptoComWSMethods.Order_CancelMethodName, request, token);
+
+        internal OrderResult 낿(넌냃 request, CancellationToken token) => Order(CryptoComWSMethods.ClosePositionMethod, request, token);
+
+        private OrderResult Order(string method, object request, CancellationToken token)
+        {
+            var reply = Call<OrderResult>(method, request, token);
+            var result = reply.Result ?? new OrderResult();
+            if (!reply.IsSuccess)
+                result.Message = reply.Message ?? reply.Code.ToString();
+            return result;
+        }
+
+        private ApiResult<T> Call<T>(string method, object parameters, CancellationToken token)
+        {
+            try
+            {
+                return api.Post(method, JObject.FromObject(parameters, serializer), token).ToObject<ApiResult<T>>();
+            }
+            catch (Exception ex)
+            {
+                return new ApiResult<T> { Message = ex.GetBaseException().Message };
+            }
+        }
+
+        private static TItem[] Items<T, TItem>(ApiResult<T> reply, Func<T, TItem[]> items, out string error)
+        {
+            error = reply.IsSuccess ? null : reply.Message ?? reply.Code.ToString();
+            return reply.Result is T result ? items(result) ?? [] : [];
+        }
+
+        private class AccountList
+        {
+            [JsonProperty("accounts")]
+            public 냶납[] Accounts { get; set; }
+        }
+
+        private class OrderList
+        {
+            [JsonProperty("order_list")]
+            public 냶낙[] Orders { get; set; }
+        }
+
+        private class PositionList
+        {
+            [JsonProperty("data")]
+            public 넌냛[] Positions { get; set; }
+        }
+    }
+}

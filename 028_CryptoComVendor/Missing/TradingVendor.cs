@@ -1,0 +1,262 @@
+using Clients;
+using CryptoComVendor.API.Enums;
+using CryptoComVendor.API.Interfaces;
+using CryptoComVendor.API.Objects;
+using CryptoComVendor.API.Objects.Common;
+using CryptoComVendor.Protocol.V2;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using 넌;
+
+namespace CryptoComVendor.API.Objects
+{
+    /// <summary>CryptoComOrder's base, absent from the sources; nothing reads a member of it.</summary>
+    internal abstract class CryptoComOrderBase { }
+}
+
+namespace 냶
+{
+    /// <summary>A symbol as the trading vendor's requests read it: its instrument id (ExchangeSymbol).</summary>
+    internal interface 냶넌
+    {
+        string Id { get; }
+    }
+
+    /// <summary>An exchange order as the trading vendor reads it: the part's ICryptoComOrder.</summary>
+    internal interface 냶낭 : ICryptoComOrder { }
+
+    /// <summary>An order listed by the REST calls or pushed on user.order: the part's CryptoComOrder; 냚난 is its
+    /// creation time (ms), the paging key of the order history.</summary>
+    internal class 냶낙 : CryptoComOrder, 냶낭
+    {
+        public long 냚난 => CreateTime;
+    }
+
+    /// <summary>A user's trade as the trading vendor converts it (the part's UserTrade implements it).</summary>
+    internal interface 냶냶
+    {
+        string Id { get; }
+        string OrderId { get; }
+        string SymbolId { get; }
+        CryptoComSide Side { get; }
+        double Price { get; }
+        double Quantity { get; }
+        double Fee { get; }
+        DateTime CreationTimeUTC { get; }
+    }
+
+    /// <summary>A trade listed by private/get-trades or pushed on user.trade; 냵낫 is its time (ms), the paging key.</summary>
+    internal class 냶냂 : UserTrade
+    {
+        public long 냵낫 => createTime;
+    }
+
+    /// <summary>The account's balance: the part's AccountBalance (user.balance, account summary).</summary>
+    internal class 냶납 : AccountBalance
+    {
+        public string FormattedCurrency => Currency;
+        public double Cash => Balance;
+    }
+
+    /// <summary>What the trading vendor offers the balance calculator: a balance-changed handler and the available balances.</summary>
+    internal interface 냶낣
+    {
+        void 낿(Action handler);
+        void 낒(Action handler);
+        bool 낿(string currency, out double available);
+    }
+
+    /// <summary>
+    /// The trading vendor's base: the market's data client (symbols 냵냍, quotes) over the exchange client 냶냴, whose
+    /// user stream it connects after the symbols; it converts the exchange's trades and gives client order ids.
+    /// </summary>
+    internal abstract class 냶난 : 넌냨
+    {
+        private readonly 냶냴 client;
+
+        protected 냶난(냶냴 client) : base(client.Api, SymbolType.Futures, s => new DerivativesApiClient(s)) => this.client = client;
+
+        protected Dictionary<string, ExchangeSymbol> 냵냍 => symbols;
+
+        /// <summary>A new client order id (CryptoComConsts.ClientOrderIdLength: a hyphenated Guid).</summary>
+        protected string 낒() => Guid.NewGuid().ToString();
+
+        public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
+        {
+            var result = base.Connect(connectRequestParameters);
+            if (result.State != ConnectionState.Success)
+                return result;
+            return client.Connect(connectRequestParameters.CancellationToken, out string error) ? result : ConnectionResult.CreateFail(error);
+        }
+
+        public override void Disconnect()
+        {
+            client.Disconnect();
+            base.Disconnect();
+        }
+
+        protected virtual MessageTrade 낿(냶냶 trade) => new MessageTrade(trade.SymbolId)
+        {
+            TradeId = trade.Id,
+            OrderId = trade.OrderId,
+            AccountId = a.o.넊(),
+            Side = 넌낫.낿(trade.Side),
+            Price = trade.Price,
+            Quantity = trade.Quantity,
+            DateTime = trade.CreationTimeUTC,
+        };
+    }
+}
+
+namespace 넌
+{
+    /// <summary>
+    /// A market vendor in the composite that keeps the account's open orders (낦낞): an order update keeps an open
+    /// order and pushes it; an order that left the book goes to the history and is closed.
+    /// </summary>
+    internal abstract class 넌냨 : MarketDataClient
+    {
+        protected readonly Dictionary<string, MessageOpenOrder> 낦낞 = new Dictionary<string, MessageOpenOrder>();
+
+        protected 넌냨(PublicApi api, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(api, symbolType, createStream) { }
+
+        protected MessageAsset 낭(string currency) => new MessageAsset { Id = currency, Name = currency };
+
+        protected virtual MessageOpenOrder 낿(냶.냶낭 order) => new MessageOpenOrder(order.SymbolId)
+        {
+            OrderId = order.Id,
+            AccountId = a.o.넊(),
+            Side = 넌낫.낿(order.Side),
+            OrderTypeId = order.Type?.ToApiString(),
+            Price = order.Price,
+            TotalQuantity = order.Quantity,
+            FilledQuantity = order.CumulativeQuantity,
+            AverageFillPrice = order.AveragePrice,
+            TimeInForce = order.TimeInForce?.ToTradingTimeInForce() ?? TimeInForce.GTC,
+            Status = order.ToOrderStatus(),
+            LastUpdateTime = order.UpdateTimeUTC,
+        };
+
+        internal void 낒(냶.냶낭 order)
+        {
+            var message = 낿(order);
+            bool open = message.Status == OrderStatus.Opened || message.Status == OrderStatus.PartiallyFilled;
+            lock (낦낞)
+            {
+                if (open)
+                    낦낞[order.Id] = message;
+                else
+                    낦낞.Remove(order.Id);
+            }
+            if (open)
+                PushMessage(message);
+            else
+            {
+                PushMessage(new MessageOrderHistory(message));
+                PushMessage(new MessageCloseOrder { OrderId = order.Id });
+            }
+        }
+
+        public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
+        {
+            lock (낦낞)
+                return 낦낞.Values.ToList();
+        }
+
+        public virtual IList<MessageTrade> 낿(TradesHistoryRequestParameters parameters, float progressFrom, float progressTo) => new List<MessageTrade>();
+
+        public virtual IList<MessageOrderHistory> 낿(OrdersHistoryRequestParameters parameters, float progressFrom, float progressTo) => new List<MessageOrderHistory>();
+
+        public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters, int progressFrom, int progressTo) => 낿(parameters, progressFrom, progressTo);
+
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters, int progressFrom, int progressTo) => 낿(parameters, progressFrom, progressTo);
+    }
+
+    /// <summary>A position (user.positions, private/get-positions): the part's CryptoComPosition; 낿 is its change test.</summary>
+    internal class 넌냛 : CryptoComPosition
+    {
+        internal bool 낿(넌냛 other) => HasSameState(other);
+    }
+
+    /// <summary>An order to create: the part's CreateOrderRequest under the trading vendor's factory names.</summary>
+    internal class 넌냒
+    {
+        internal readonly CreateOrderRequest Request;
+
+        private 넌냒(CreateOrderRequest request) => Request = request;
+
+        public string ClientOrderId
+        {
+            get => Request.ClientOrderId;
+            set => Request.ClientOrderId = value;
+        }
+
+        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double quantity) => new(CreateOrderRequest.Create(symbol, side, quantity));
+
+        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double price, double quantity, CryptoComTimeInForce timeInForce, bool postOnly) =>
+            new(CreateOrderRequest.Create(symbol, side, price, quantity, timeInForce, postOnly));
+
+        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double triggerPrice, double quantity, bool triggerAbove) =>
+            new(CreateOrderRequest.Create(symbol, side, triggerPrice, quantity, triggerAbove));
+
+        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double price, double triggerPrice, double quantity, bool triggerAbove) =>
+            new(CreateOrderRequest.Create(symbol, side, price, triggerPrice, quantity, triggerAbove));
+    }
+
+    /// <summary>An order to cancel (private/cancel-order).</summary>
+    internal class 넌넊
+    {
+        public 넌넊(long orderId) => OrderId = orderId;
+
+        [Newtonsoft.Json.JsonProperty("order_id")]
+        public long OrderId { get; }
+    }
+
+    /// <summary>A position to close at the market (private/close-position): only its instrument.</summary>
+    internal class 넌냃
+    {
+        [Newtonsoft.Json.JsonProperty("instrument_name")]
+        public string SymbolId { get; private set; }
+
+        [Newtonsoft.Json.JsonProperty("type")]
+        public CryptoComOrderType Type { get; private set; }
+
+        internal static 넌냃 낿(냶.냶넌 symbol) => new 넌냃 { SymbolId = symbol.Id, Type = CryptoComOrderType.Market };
+    }
+
+    /// <summary>The trading vendor's conversions under one name: the part's CryptoComConverters.</summary>
+    internal static class 넌낫
+    {
+        internal static CryptoComSide 낿(Side side) => side.ToCryptoComSide();
+        internal static Side 낿(CryptoComSide side) => side.ToTradingSide();
+        internal static CryptoComTimeInForce 낿(TimeInForce timeInForce) => timeInForce.ToCryptoComTimeInForce();
+        internal static long 낿(DateTime time) => time.ToUnixMilliseconds();
+    }
+}
+
+namespace CryptoComVendor.Protocol.V2
+{
+    /// <summary>The derivatives market's trading client Connect builds: the part's trading vendor 냶냖 over the exchange client.</summary>
+    internal class DerivativeTradingClient : 냶.냶냖
+    {
+        public DerivativeTradingClient(DerivativePrivateApi api) : base(new 냶.냶냴(api)) { }
+    }
+}
+
+namespace TradingPlatform.BusinessLayer
+{
+    internal static class SettingItemJoins
+    {
+        /// <summary>The trading vendor's call form of GetVisibleValueOrDefault (default where the setting is absent or hidden).</summary>
+        internal static T GetVisibleValue<T>(this IList<SettingItem> items, string name) => items.GetVisibleValueOrDefault(default(T), name);
+    }
+}
+
+namespace CryptoComVendor.API.Objects.Common
+{
+    internal partial class CryptoComPosition
+    {
+        /// <summary>The type IsBasket compares with (absent from the sources; the value is the constant's own name).</summary>
+        internal const string BASKET_POSITION_SYMBOL_TYPE = "BASKET";
+    }
+}
