@@ -22,8 +22,7 @@ namespace 냶
         private static readonly JsonSerializer serializer = JsonSerializer.Create(new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore });
         private readonly PrivateApi api;
         private CryptoComWebsocket socket;
-        private SignedRequest auth;
-        private TaskCompletionSource<JObject> authReply;
+        private (long id, TaskCompletionSource<JObject> answer) reply;
         private Action<냶납> accountUpdated;
         private Action<냶낙> orderUpdated;
         private Action<냶냂> tradeReceived;
@@ -39,32 +38,42 @@ namespace 냶
             error = null;
             if (string.IsNullOrEmpty(api.Settings.UserWebsocketUrl))
                 return true;
-            authReply = new TaskCompletionSource<JObject>();
             socket = new CryptoComWebsocket(api.Settings.UserWebsocketUrl);
             socket.OnMessage += OnMessage;
             if (!socket.Connect(token, out error))
                 return false;
-            auth = new SignedRequest { Method = CryptoComWSMethods.AuthMethodName, ApiKey = api.ApiKey };
+            var auth = new SignedRequest { Method = CryptoComWSMethods.AuthMethodName, ApiKey = api.ApiKey };
             auth.Sig = EncryptionUtils.SignHmacSHA256(api.Secret, auth.Method + auth.Id + api.ApiKey + auth.Nonce);
-            socket.Send(JsonConvert.SerializeObject(auth));
-            if (!authReply.Task.Wait(TimeSpan.FromSeconds(60), token))
-                return false;
-            var reply = authReply.Task.Result;
-            if ((int?)reply["code"] != 0)
+            // The channels are asked for once authorised, and Connect ends once they are on, so no push is missed.
+            var subscribe = new WsRequest<WsParams>
             {
-                error = (string)reply["message"];
+                Method = CryptoComWSMethods.WsSubscribeMethodName,
+                Params = new WsParams { Channels = new[] { CryptoComWSChannels.UserOrder, CryptoComWSChannels.UserTrade, CryptoComWSChannels.UserBalance, CryptoComWSChannels.UserPositions } },
+            };
+            return Request(auth, auth.Id, token, out error) && Request(subscribe, subscribe.Id, token, out error);
+        }
+
+        /// <summary>Sends a request on the user stream and waits for its answer (by id); false with its message if refused.</summary>
+        private bool Request(object request, long id, CancellationToken token, out string error)
+        {
+            error = null;
+            reply = (id, new TaskCompletionSource<JObject>());
+            socket.Send(JsonConvert.SerializeObject(request, new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore }));
+            if (!reply.answer.Task.Wait(TimeSpan.FromSeconds(60), token))
                 return false;
-            }
-            socket.Subscribe(new WsParams { Channels = new[] { CryptoComWSChannels.UserOrder, CryptoComWSChannels.UserTrade, CryptoComWSChannels.UserBalance, CryptoComWSChannels.UserPositions } });
-            return true;
+            var answer = reply.answer.Task.Result;
+            if ((int?)answer["code"] == 0)
+                return true;
+            error = (string)answer["message"];
+            return false;
         }
 
         internal void Disconnect() => socket?.Close();
 
         private void OnMessage(string method, JObject message)
         {
-            if (method == CryptoComWSMethods.AuthMethodName && (long?)message["id"] == auth?.Id)
-                authReply?.TrySetResult(message);
+            if ((long?)message["id"] == reply.id)
+                reply.answer.TrySetResult(message);
             if (method != CryptoComWSMethods.WsSubscribeMethodName || message["result"] is not JObject result || result["data"] is not JArray data)
                 return;
             switch ((string)result["channel"])

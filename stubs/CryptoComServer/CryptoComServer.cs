@@ -5,6 +5,11 @@
 // limit order rests in the book. The market-data WebSocket (ws://…/ws) takes subscribe/unsubscribe requests for the
 // channels ticker.X, trade.X, book.X and book.X.N (N levels), sends a book/ticker snapshot on subscribe and pushes
 // each change of the book, each trade and the ticker after it; it sends public/heartbeat and counts the answers.
+// Accounts (key1, key2) trade against each other: each has a USDT balance (fees of 0.1% and realised PnL taken from
+// it, resting orders reserved) and positions by instrument. The private calls list the account summary, open orders,
+// positions, trades and order history and close a position at the market; on the socket an account authorises with
+// public/auth (HMAC of method + id + key + nonce) and then gets user.order, user.trade, user.balance and
+// user.positions pushes of its own orders, fills, balance and positions.
 using System.Net;
 using System.Net.Sockets;
 using System.Net.WebSockets;
@@ -17,8 +22,13 @@ namespace CryptoComServer;
 public sealed class CryptoComServer : IDisposable
 {
     private readonly HttpListener listener = new HttpListener();
-    private readonly Dictionary<string, string> accounts = new() { ["key1"] = "secret1" };
+    private readonly Dictionary<string, string> accounts = new() { ["key1"] = "secret1", ["key2"] = "secret2" };
     private readonly Dictionary<string, JObject> orders = new();
+    private readonly Dictionary<string, JObject> allOrders = new();
+    private readonly List<JObject> userTrades = new();
+    private readonly Dictionary<string, double> balances = new();
+    private readonly Dictionary<(string owner, string instrument), (double quantity, double cost)> positions = new();
+    private const double InitialBalance = 10000, FeeRate = 0.001;
     private int nextOrder = 1000, nextTrade = 1;
     private readonly Dictionary<string, double> lastPrice = new();
     private readonly List<Session> sessions = new();
@@ -65,8 +75,10 @@ public sealed class CryptoComServer : IDisposable
         string path = request.Url!.AbsolutePath.Trim('/');
         if (path == "instruments")
             return new JObject { ["code"] = 0, ["data"] = new JArray(
-                new JObject { ["id"] = "BTC_USDT", ["base"] = "BTC", ["quote"] = "USDT" },
-                new JObject { ["id"] = "ETH_USDT", ["base"] = "ETH", ["quote"] = "USDT" }) };
+                new JObject { ["id"] = "BTC_USDT", ["base"] = "BTC", ["quote"] = "USDT", ["tick_size"] = 0.01 },
+                new JObject { ["id"] = "ETH_USDT", ["base"] = "ETH", ["quote"] = "USDT", ["tick_size"] = 0.01 }) };
+        if (path == "tickers")
+            return new JObject { ["code"] = 0, ["data"] = new JArray(Ticker(request.QueryString["instrument_name"]!)) };
         if (path == "candles")
         {
             long from = long.Parse(request.QueryString["from"]!), to = long.Parse(request.QueryString["to"]!);
@@ -91,22 +103,140 @@ public sealed class CryptoComServer : IDisposable
             method + (long)body["nonce"]! + parameters.ToString(Newtonsoft.Json.Formatting.None)))).ToLowerInvariant();
         if (expected != (string)body["sig"])
             return Error(40102, "bad signature");
-        if (method == "private/create-order")
+        string owner = (string)body["api_key"]!;
+        long start = (long?)parameters["start_time"] ?? 0, end = (long?)parameters["end_time"] ?? long.MaxValue;
+        int pageSize = (int?)parameters["page_size"] ?? 100;
+        switch (method)
         {
-            if ((double)parameters["quantity"]! <= 0)
-                return Error(308, "invalid quantity");
-            string id = (nextOrder++).ToString();
-            Match(id, parameters);
-            return new JObject { ["code"] = 0, ["result"] = new JObject { ["order_id"] = id } };
-        }
-        if (method == "private/cancel-order")
-        {
-            if (!orders.Remove((string)parameters["order_id"] ?? "", out var cancelled))
-                return Error(316, "order not found");
-            PublishBook((string)cancelled["instrument_name"]!);
-            return new JObject { ["code"] = 0 };
+            case "private/create-order":
+                if ((double)parameters["quantity"]! <= 0)
+                    return Error(308, "invalid quantity");
+                return Ok(new JObject { ["order_id"] = Place(owner, parameters) });
+            case "private/cancel-order":
+                if (!orders.TryGetValue((string)parameters["order_id"] ?? "", out var cancelled) || (string)cancelled["owner"] != owner)
+                    return Error(316, "order not found");
+                orders.Remove((string)cancelled["order_id"]!);
+                Close(cancelled, "CANCELED");
+                PublishBook((string)cancelled["instrument_name"]!);
+                return Ok(new JObject { ["order_id"] = cancelled["order_id"] });
+            case "private/close-position":
+                string instrument = (string)parameters["instrument_name"]!;
+                if (!positions.TryGetValue((owner, instrument), out var position) || position.quantity == 0)
+                    return Error(315, "no position");
+                return Ok(new JObject { ["order_id"] = Place(owner, new JObject { ["instrument_name"] = instrument,
+                    ["side"] = position.quantity > 0 ? "SELL" : "BUY", ["type"] = "MARKET", ["quantity"] = Math.Abs(position.quantity) }) });
+            case "private/get-account-summary":
+                return Ok(new JObject { ["accounts"] = new JArray(Balance(owner)) });
+            case "private/get-open-orders":
+                return Ok(new JObject { ["order_list"] = new JArray(orders.Values.Where(o => (string)o["owner"] == owner).Select(View)) });
+            case "private/get-positions":
+                return Ok(new JObject { ["data"] = new JArray(Positions(owner)) });
+            case "private/get-trades":
+                return Ok(new JObject { ["trade_list"] = new JArray(Page(userTrades.Where(t => (string)t["owner"] == owner), start, end, pageSize).Select(View)) });
+            case "private/get-order-history":
+                return Ok(new JObject { ["order_list"] = new JArray(Page(allOrders.Values.Where(o => (string)o["owner"] == owner && !orders.ContainsKey((string)o["order_id"]!)), start, end, pageSize).Select(View)) });
         }
         return Error(404, "unknown method");
+    }
+
+    private static JObject Ok(JObject result) => new JObject { ["code"] = 0, ["result"] = result };
+
+    /// <summary>Records of [from, to] by create_time, newest first, at most a page.</summary>
+    private static IEnumerable<JObject> Page(IEnumerable<JObject> records, long from, long to, int pageSize) =>
+        records.Where(r => (long)r["create_time"]! >= from && (long)r["create_time"]! <= to).OrderByDescending(r => (long)r["create_time"]!).Take(pageSize);
+
+    /// <summary>A record as the account sees it (without the server's own fields).</summary>
+    private static JObject View(JObject record)
+    {
+        var view = (JObject)record.DeepClone();
+        view.Remove("owner");
+        view.Remove("remaining");
+        return view;
+    }
+
+    /// <summary>Takes the order, pushes it as accepted and matches it.</summary>
+    private string Place(string owner, JObject request)
+    {
+        string id = (nextOrder++).ToString();
+        long now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+        var order = new JObject { ["order_id"] = id, ["owner"] = owner, ["client_oid"] = request["client_oid"], ["instrument_name"] = request["instrument_name"],
+            ["side"] = request["side"], ["order_type"] = ((string)request["type"] ?? "LIMIT").ToUpperInvariant(), ["type"] = request["type"],
+            ["limit_price"] = request["price"], ["price"] = request["price"], ["quantity"] = request["quantity"], ["time_in_force"] = request["time_in_force"],
+            ["status"] = "ACTIVE", ["cumulative_quantity"] = 0.0, ["cumulative_value"] = 0.0, ["avg_price"] = 0.0, ["create_time"] = now, ["update_time"] = now };
+        allOrders[id] = order;
+        PushUser(owner, "user.order", View(order));
+        Match(id, order);
+        return id;
+    }
+
+    /// <summary>The order left the book: it is pushed with its final status.</summary>
+    private void Close(JObject order, string status)
+    {
+        order["status"] = status;
+        order["update_time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+        PushUser((string)order["owner"]!, "user.order", View(order));
+        PushUser((string)order["owner"]!, "user.balance", Balance((string)order["owner"]!));
+    }
+
+    /// <summary>A fill of an order: its cumulative figures, the account's trade, fee, position and realised PnL.</summary>
+    private void Fill(JObject order, double quantity, double price, long time)
+    {
+        string owner = (string)order["owner"]!, instrument = (string)order["instrument_name"]!;
+        bool buy = (string)order["side"] == "BUY";
+        double filled = (double)order["cumulative_quantity"]! + quantity, value = (double)order["cumulative_value"]! + quantity * price;
+        order["cumulative_quantity"] = filled;
+        order["cumulative_value"] = value;
+        order["avg_price"] = value / filled;
+        order["update_time"] = time;
+        double fee = quantity * price * FeeRate;
+        var trade = new JObject { ["trade_id"] = (nextTrade++).ToString(), ["owner"] = owner, ["order_id"] = order["order_id"], ["instrument_name"] = instrument,
+            ["side"] = order["side"], ["traded_price"] = price, ["traded_quantity"] = quantity, ["fee"] = fee, ["fee_currency"] = "USDT", ["create_time"] = time };
+        userTrades.Add(trade);
+        double dq = buy ? quantity : -quantity, pnl = 0;
+        var (q, cost) = positions.GetValueOrDefault((owner, instrument));
+        if (q == 0 || Math.Sign(q) == Math.Sign(dq))
+            (q, cost) = (q + dq, cost + dq * price);
+        else
+        {
+            double closed = Math.Min(Math.Abs(dq), Math.Abs(q));
+            pnl = closed * (price - cost / q) * Math.Sign(q);
+            cost = Math.Abs(dq) <= Math.Abs(q) ? cost * (q + dq) / q : (q + dq) * price;
+            q += dq;
+        }
+        positions[(owner, instrument)] = (q, Math.Abs(q) < 1e-12 ? 0 : cost);
+        balances[owner] = balances.GetValueOrDefault(owner, InitialBalance) - fee + pnl;
+        PushUser(owner, "user.trade", View(trade));
+        PushUser(owner, "user.positions", Positions(owner).ToArray());
+        if (filled < (double)order["quantity"]!)
+            PushUser(owner, "user.order", View(order));
+        else
+            Close(order, "FILLED");
+    }
+
+    /// <summary>The account's USDT balance: resting orders' value reserved.</summary>
+    private JObject Balance(string owner)
+    {
+        double balance = balances.GetValueOrDefault(owner, InitialBalance);
+        double reserved = orders.Values.Where(o => (string)o["owner"] == owner).Sum(o => (double)o["remaining"]! * (double)o["price"]!);
+        return new JObject { ["currency"] = "USDT", ["balance"] = balance, ["available"] = balance - reserved, ["order"] = reserved, ["stake"] = 0.0 };
+    }
+
+    private IEnumerable<JObject> Positions(string owner) => positions.Where(p => p.Key.owner == owner).Select(p => new JObject
+    {
+        ["instrument_name"] = p.Key.instrument, ["quantity"] = p.Value.quantity, ["open_pos_cost"] = p.Value.cost, ["cost"] = p.Value.cost,
+        ["mark_price"] = lastPrice.GetValueOrDefault(p.Key.instrument), ["type"] = "PERPETUAL_SWAP",
+        ["update_timestamp_ms"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(),
+    });
+
+    private void PushUser(string owner, string channel, params JObject[] data)
+    {
+        var message = new JObject { ["id"] = -1, ["method"] = "subscribe", ["code"] = 0, ["result"] = new JObject
+            { ["subscription"] = channel, ["channel"] = channel, ["data"] = new JArray(data) } };
+        List<Session> targets;
+        lock (sessions)
+            targets = sessions.Where(s => s.Key == owner && s.Channels.Contains(channel)).ToList();
+        foreach (var session in targets)
+            session.Send(message);
     }
 
     private static JObject Error(int code, string message) => new JObject { ["code"] = code, ["message"] = message };
@@ -133,6 +263,9 @@ public sealed class CryptoComServer : IDisposable
             else
                 resting.Value["remaining"] = left - fill;
             lastPrice[instrument] = at;
+            long time = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+            Fill(order, fill, at, time);
+            Fill(resting.Value, fill, at, time);
             trades.Add(new JObject { ["d"] = (nextTrade++).ToString(), ["s"] = buy ? "BUY" : "SELL", ["p"] = at, ["q"] = fill,
                 ["t"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["i"] = instrument });
         }
@@ -140,7 +273,10 @@ public sealed class CryptoComServer : IDisposable
         {
             order["remaining"] = remaining;
             orders[id] = order;
+            PushUser((string)order["owner"]!, "user.balance", Balance((string)order["owner"]!));
         }
+        else if (remaining > 0)
+            Close(order, "CANCELED");
         if (trades.Count > 0)
         {
             Publish("trade." + instrument, "trade", instrument, trades);
@@ -230,12 +366,29 @@ public sealed class CryptoComServer : IDisposable
             Interlocked.Increment(ref HeartbeatsAnswered);
             return;
         }
+        if (method == "public/auth")
+        {
+            string key = (string)request["api_key"] ?? "";
+            bool known = accounts.TryGetValue(key, out var secret);
+            using var hmac = new HMACSHA256(Encoding.UTF8.GetBytes(secret ?? ""));
+            bool signed = known && Convert.ToHexString(hmac.ComputeHash(Encoding.UTF8.GetBytes(
+                method + (long)request["id"]! + key + (long)request["nonce"]!))).ToLowerInvariant() == (string)request["sig"];
+            if (signed)
+                session.Key = key;
+            session.Send(new JObject { ["id"] = request["id"], ["method"] = method, ["code"] = signed ? 0 : 40101, ["message"] = signed ? null : "bad signature" });
+            return;
+        }
         if (method != "subscribe" && method != "unsubscribe")
         {
             session.Send(new JObject { ["id"] = request["id"], ["method"] = method, ["code"] = 404, ["message"] = "unknown method" });
             return;
         }
         var channels = request["params"]?["channels"]?.Select(c => (string)c!).ToList() ?? new List<string>();
+        if (session.Key == null && channels.Any(c => c.StartsWith("user.")))
+        {
+            session.Send(new JObject { ["id"] = request["id"], ["method"] = method, ["code"] = 40103, ["message"] = "not authenticated" });
+            return;
+        }
         lock (sessions)
             foreach (string c in channels)
                 if (method == "subscribe") session.Channels.Add(c); else session.Channels.Remove(c);
@@ -261,6 +414,7 @@ public sealed class CryptoComServer : IDisposable
 
         public WebSocket Socket { get; }
         public HashSet<string> Channels { get; } = new();
+        public string Key { get; set; }
 
         public void Send(JObject message)
         {

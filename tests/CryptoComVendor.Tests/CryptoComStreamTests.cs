@@ -68,5 +68,5 @@ public class CryptoComStreamTests : IDisposable
 
     private static void Order(Vendor vendor, Side side, double price, double quantity) =>
         Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(new PlaceOrderRequestParameters
-            { SymbolId = "BTC_USDT", Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity }).Status);
+            { SymbolId = "BTC_USDT", Side = side, OrderTypeId = a.o.낗(), TimeInForce = TimeInForce.GTC, Price = price, Quantity = quantity }).Status);
 }

@@ -1,0 +1,151 @@
+using System.Collections.Concurrent;
+using CryptoComVendor.Protocol.V2;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace CryptoComVendor.Tests;
+
+/// <summary>
+/// The simulated connection's trading and account jobs: TradingCompositeVendor over the part's trading vendor
+/// (DerivativeTradingClient, 냶냖) with the user stream on; two accounts of the replacement exchange trade with each other.
+/// </summary>
+public class CryptoComTradingTests : IDisposable
+{
+    private readonly CryptoComServer.CryptoComServer server = new();
+    private readonly ConcurrentQueue<Message> messages = new();
+    private readonly List<Vendor> vendors = new();
+
+    public void Dispose()
+    {
+        vendors.ForEach(v => v.Disconnect());
+        server.Dispose();
+    }
+
+    private TradingCompositeVendor Connect(string key, string secret, bool listen = true)
+    {
+        var settings = new ClientSettings { RestUrl = server.Url, MarketWebsocketUrl = server.WsUrl, UserWebsocketUrl = server.WsUrl };
+        var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi(key, secret, settings)));
+        vendors.Add(vendor);
+        if (listen)
+            vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
+        var result = vendor.Connect(new ConnectRequestParameters());
+        Assert.True(result.State == ConnectionState.Connected, result.Message);
+        vendor.OnConnected(CancellationToken.None);
+        return vendor;
+    }
+
+    private T Wait<T>(Func<T, bool> match) where T : Message
+    {
+        for (int i = 0; i < 300; i++, Thread.Sleep(100))
+            if (messages.OfType<T>().FirstOrDefault(match) is T found)
+                return found;
+        throw new TimeoutException(typeof(T).Name);
+    }
+
+    private static TradingOperationResult Order(Vendor vendor, Side side, double price, double quantity, string type = null) =>
+        vendor.PlaceOrder(new PlaceOrderRequestParameters
+            { SymbolId = "BTC_USDT", Side = side, OrderTypeId = type ?? a.o.낗(), TimeInForce = TimeInForce.GTC, Price = price, Quantity = quantity });
+
+    // Connect loads the account's balance and its resting orders over the signed REST calls.
+    [Fact]
+    public void ConnectLoadsBalanceAndPendingOrders()
+    {
+        string id = Order(Connect("key1", "secret1", false), Side.Buy, 99, 1).OrderId;
+
+        var vendor = Connect("key1", "secret1");
+        var balance = Assert.Single(vendor.GetCryptoAssetBalances(CancellationToken.None));
+        Assert.Equal(Assert.Single(vendor.GetAccounts(CancellationToken.None)).AccountId, balance.AccountId);
+        Assert.Equal(("USDT", 10000, 10000 - 99.0), (balance.AssetId, balance.TotalBalance, balance.AvailableBalance));
+        var pending = Assert.Single(vendor.GetPendingOrders(CancellationToken.None));
+        Assert.Equal((id, OrderStatus.Opened, Side.Buy, 99.0), (pending.OrderId, pending.Status, pending.Side, pending.Price));
+    }
+
+    // A filled order comes back on the user stream as the account's trade (with its fee), a closed order, the new
+    // position and the balance less the fee.
+    [Fact]
+    public void FillReachesTheCoreAsTradeClosedOrderPositionAndBalance()
+    {
+        var vendor = Connect("key1", "secret1");
+        Assert.Equal(TradingOperationResultStatus.Success, Order(Connect("key2", "secret2", false), Side.Sell, 101, 1).Status);
+
+        string id = Order(vendor, Side.Buy, 101, 1).OrderId;
+
+        var trade = Wait<MessageTrade>(t => t.OrderId == id);
+        Assert.Equal((101, 1, Side.Buy, 0.101), (trade.Price, trade.Quantity, trade.Side, Math.Round(trade.Fee.Value, 6)));
+        Wait<MessageCloseOrder>(c => c.OrderId == id);
+        Assert.Equal(OrderStatus.Filled, Wait<MessageOrderHistory>(h => h.OrderId == id).Status);
+        var position = Wait<MessageOpenPosition>(p => p.SymbolId == "BTC_USDT");
+        Assert.Equal((Side.Buy, 1, 101), (position.Side, position.Quantity, position.OpenPrice));
+        Wait<MessageCryptoAssetBalances>(b => Math.Abs(b.TotalBalance - (10000 - 0.101)) < 1e-9);
+        Assert.Single(vendor.GetPositions(CancellationToken.None));
+        Assert.Empty(vendor.GetPendingOrders(CancellationToken.None));
+    }
+
+    // A position brought back to flat by an opposite trade is closed on the user stream.
+    [Fact]
+    public void OppositeTradeClosesThePosition()
+    {
+        var vendor = Connect("key1", "secret1");
+        var other = Connect("key2", "secret2", false);
+        Order(other, Side.Sell, 101, 1);
+        Order(vendor, Side.Buy, 101, 1);
+        Wait<MessageOpenPosition>(p => p.SymbolId == "BTC_USDT");
+        Order(other, Side.Buy, 100, 1);
+
+        Assert.Equal(TradingOperationResultStatus.Success, Order(vendor, Side.Sell, 0, 1, a.o.낙()).Status);
+
+        Wait<MessageClosePosition>(p => p.PositionId == "BTC_USDT");
+        Assert.Empty(vendor.GetPositions(CancellationToken.None));
+        // 1 lost on the round trip and the two fees (0.101 + 0.1)
+        Wait<MessageCryptoAssetBalances>(b => Math.Abs(b.TotalBalance - (10000 - 1.201)) < 1e-9);
+    }
+
+    // A resting order pushed as open is cancelled (the composite's route by the order's symbol needs a core Order, so
+    // the cancel goes to the client it routes to) and leaves the pending orders as a closed order.
+    [Fact]
+    public void CancelledOrderIsClosedOnTheUserStream()
+    {
+        var client = new DerivativeTradingClient(new DerivativePrivateApi("key1", "secret1",
+            new ClientSettings { RestUrl = server.Url, MarketWebsocketUrl = server.WsUrl, UserWebsocketUrl = server.WsUrl }));
+        var vendor = new TradingCompositeVendor(client);
+        vendors.Add(vendor);
+        vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
+        vendor.Connect(new ConnectRequestParameters());
+        vendor.OnConnected(CancellationToken.None);
+        string id = Order(vendor, Side.Buy, 99, 1).OrderId;
+        Wait<MessageOpenOrder>(o => o.OrderId == id && o.Status == OrderStatus.Opened);
+
+        Assert.Equal(TradingOperationResultStatus.Success, client.CancelOrder(new CancelOrderRequestParameters { OrderId = id }).Status);
+
+        Wait<MessageCloseOrder>(c => c.OrderId == id);
+        Assert.Equal(OrderStatus.Cancelled, Wait<MessageOrderHistory>(h => h.OrderId == id).Status);
+        Assert.Empty(vendor.GetPendingOrders(CancellationToken.None));
+    }
+
+    // The account's trades come back from the trade history with their fees.
+    [Fact]
+    public void TradeHistoryListsTheAccountsTrades()
+    {
+        var vendor = Connect("key1", "secret1");
+        Order(Connect("key2", "secret2", false), Side.Sell, 101, 2);
+        string first = Order(vendor, Side.Buy, 101, 1).OrderId, second = Order(vendor, Side.Buy, 101, 1).OrderId;
+
+        var trades = vendor.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddHours(1) });
+
+        Assert.Equal(new[] { first, second }, trades.Select(t => t.OrderId).OrderBy(o => o));
+        Assert.All(trades, t => Assert.Equal(0.101, Math.Round(t.Fee.Value, 6)));
+    }
+
+    // An order the exchange refuses fails with its message; an order id that is not a number is refused unsent.
+    [Fact]
+    public void RefusedOrderFailsWithTheExchangesMessage()
+    {
+        var vendor = Connect("key1", "secret1");
+
+        var refused = Order(vendor, Side.Buy, 101, 0);
+
+        Assert.Equal(TradingOperationResultStatus.Failure, refused.Status);
+        Assert.Contains("invalid quantity", refused.Message);
+        Assert.Empty(server.Orders);
+    }
+}
