@@ -100,21 +100,16 @@ public class CryptoComTradingTests : IDisposable
         Wait<MessageCryptoAssetBalances>(b => Math.Abs(b.TotalBalance - (10000 - 1.201)) < 1e-9);
     }
 
-    // A resting order pushed as open is cancelled (the composite's route by the order's symbol needs a core Order, so
-    // the cancel goes to the client it routes to) and leaves the pending orders as a closed order.
+    // A resting order pushed as open is cancelled through the client the composite routes its symbol to, and leaves
+    // the pending orders as a closed order.
     [Fact]
     public void CancelledOrderIsClosedOnTheUserStream()
     {
-        var client = new DerivativeTradingClient(new DerivativePrivateApi("key1", "secret1",
-            new ClientSettings { RestUrl = server.Url, MarketWebsocketUrl = server.WsUrl, UserWebsocketUrl = server.WsUrl }));
-        var vendor = new TradingCompositeVendor(client);
-        vendors.Add(vendor);
-        vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
-        vendor.Connect(new ConnectRequestParameters());
-        vendor.OnConnected(CancellationToken.None);
+        var vendor = Connect("key1", "secret1");
         string id = Order(vendor, Side.Buy, 99, 1).OrderId;
         Wait<MessageOpenOrder>(o => o.OrderId == id && o.Status == OrderStatus.Opened);
 
+        var client = vendor.GetClient(vendor.GetExchangeSymbol("BTC_USDT"));
         Assert.Equal(TradingOperationResultStatus.Success, client.CancelOrder(new CancelOrderRequestParameters { OrderId = id }).Status);
 
         Wait<MessageCloseOrder>(c => c.OrderId == id);
@@ -134,6 +129,33 @@ public class CryptoComTradingTests : IDisposable
 
         Assert.Equal(new[] { first, second }, trades.Select(t => t.OrderId).OrderBy(o => o));
         Assert.All(trades, t => Assert.Equal(0.101, Math.Round(t.Fee.Value, 6)));
+    }
+
+    // Fault: the trade history's progress over full pages went below its start (it measured to - end backwards).
+    [Fact]
+    public void TradeHistoryProgressGrowsOverFullPages()
+    {
+        var vendor = Connect("key1", "secret1", false);
+        DateTime from = DateTime.UtcNow.AddMinutes(-1);
+        for (int i = 0; i < 51; i++)
+        {
+            Order(vendor, Side.Sell, 101, 1);
+            Order(vendor, Side.Buy, 101, 1);
+        }
+        var reports = new ConcurrentQueue<float>();
+
+        var trades = vendor.GetTrades(new TradesHistoryRequestParameters
+            { From = from, To = DateTime.UtcNow.AddMinutes(1), Progress = new SyncProgress(reports.Enqueue) });
+
+        Assert.True(trades.Count >= 102);
+        Assert.True(reports.Count >= 2);
+        Assert.All(reports, p => Assert.InRange(p, 0, 100));
+        Assert.Equal(100, reports.Last());
+    }
+
+    private sealed class SyncProgress(Action<float> report) : IProgress<float>
+    {
+        public void Report(float value) => report(value);
     }
 
     // An order the exchange refuses fails with its message; an order id that is not a number is refused unsent.

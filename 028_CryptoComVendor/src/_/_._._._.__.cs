@@ -333,12 +333,11 @@ namespace 냶
                 {
                     end = page.Last().냵낫;
                     // Progress runs from progressFrom at the start of paging and grows as end
-                    // moves back from to toward from. For example, with from 0, to 1000, end 600,
-                    // and a span of 0 to 1 it reports 0 + (600 - 1000) * 1 / 1000 = -0.4. The
-                    // distance walked is (to - end), so the sign of this term is worth checking
-                    // before relying on the reported value. If to equals from, the division is by
+                    // moves back from to toward from: the distance walked is (to - end). For
+                    // example, with from 0, to 1000, end 600, and a span of 0 to 1 it reports
+                    // 0 + (1000 - 600) * 1 / 1000 = 0.4. If to equals from, the division is by
                     // zero.
-                    float progress = progressFrom + (end - to) * (progressTo - progressFrom) / (to - from);
+                    float progress = progressFrom + (to - end) * (progressTo - progressFrom) / (to - from);
                     parameters.Progress?.Report(progress);
                 }
                 else
@@ -384,7 +383,7 @@ namespace 냶
                     end = page.Last().냚난;
                     // This uses the same progress formula as the trade history loop, with end
                     // taken from the last order on the page.
-                    float progress = progressFrom + (end - to) * (progressTo - progressFrom) / (to - from);
+                    float progress = progressFrom + (to - end) * (progressTo - progressFrom) / (to - from);
                     parameters.Progress?.Report(progress);
                 }
                 else
