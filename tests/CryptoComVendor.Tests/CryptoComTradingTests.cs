@@ -131,6 +131,21 @@ public class CryptoComTradingTests : IDisposable
         Assert.All(trades, t => Assert.Equal(0.101, Math.Round(t.Fee.Value, 6)));
     }
 
+    // The order history lists the account's orders that left the book, with their final status.
+    [Fact]
+    public void OrderHistoryListsFilledAndCancelledOrders()
+    {
+        var vendor = Connect("key1", "secret1");
+        Order(Connect("key2", "secret2", false), Side.Sell, 101, 1);
+        string filled = Order(vendor, Side.Buy, 101, 1).OrderId, cancelled = Order(vendor, Side.Buy, 99, 1).OrderId;
+        vendor.GetClient(vendor.GetExchangeSymbol("BTC_USDT")).CancelOrder(new CancelOrderRequestParameters { OrderId = cancelled });
+
+        var history = vendor.GetOrdersHistory(new OrdersHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddHours(1) });
+
+        Assert.Equal(new[] { (filled, OrderStatus.Filled), (cancelled, OrderStatus.Cancelled) },
+            history.Select(h => (h.OrderId, h.Status)).OrderBy(h => h.OrderId));
+    }
+
     // Fault: the trade history's progress over full pages went below its start (it measured to - end backwards).
     [Fact]
     public void TradeHistoryProgressGrowsOverFullPages()

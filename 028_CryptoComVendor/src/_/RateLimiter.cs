@@ -5,6 +5,8 @@ using TradingPlatform.BusinessLayer;
 
 namespace 넌
 {
+	using Core = TradingPlatform.BusinessLayer.Core;
+
 	class RateLimiter
 	{
 		/// <param name="limit">Maximum number of requests per interval.</param>
