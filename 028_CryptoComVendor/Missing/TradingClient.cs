@@ -6,8 +6,8 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace CryptoComVendor.Protocol.V2
 {
     /// <summary>
-    /// One market's trading client (written from Connect's and TradingCompositeVendor's calls): market data plus
-    /// signed order placement and cancellation.
+    /// The spot market's trading client (written from Connect's and TradingCompositeVendor's calls): market data plus
+    /// signed order placement and cancellation. The derivatives one is the part's trading vendor 냶냖 (TradingVendor.cs).
     /// </summary>
     internal class TradingClient : MarketDataClient
     {
