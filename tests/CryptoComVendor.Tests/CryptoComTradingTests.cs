@@ -21,10 +21,11 @@ public class CryptoComTradingTests : IDisposable
         server.Dispose();
     }
 
+    private ClientSettings Settings => new ClientSettings { RestUrl = server.Url, MarketWebsocketUrl = server.WsUrl, UserWebsocketUrl = server.WsUrl };
+
     private TradingCompositeVendor Connect(string key, string secret, bool listen = true)
     {
-        var settings = new ClientSettings { RestUrl = server.Url, MarketWebsocketUrl = server.WsUrl, UserWebsocketUrl = server.WsUrl };
-        var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi(key, secret, settings)));
+        var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi(key, secret, Settings)));
         vendors.Add(vendor);
         if (listen)
             vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
@@ -60,8 +61,7 @@ public class CryptoComTradingTests : IDisposable
         Assert.Equal((id, OrderStatus.Opened, Side.Buy, 99.0), (pending.OrderId, pending.Status, pending.Side, pending.Price));
     }
 
-    // A filled order comes back on the user stream as the account's trade (with its fee), a closed order, the new
-    // position and the balance less the fee.
+    // A fill comes back on the user stream as the trade (with its fee), a closed order, the position and the balance.
     [Fact]
     public void FillReachesTheCoreAsTradeClosedOrderPositionAndBalance()
     {
@@ -100,8 +100,7 @@ public class CryptoComTradingTests : IDisposable
         Wait<MessageCryptoAssetBalances>(b => Math.Abs(b.TotalBalance - (10000 - 1.201)) < 1e-9);
     }
 
-    // A resting order pushed as open is cancelled through the client the composite routes its symbol to, and leaves
-    // the pending orders as a closed order.
+    // A resting order cancelled through the client the composite routes its symbol to is closed on the user stream.
     [Fact]
     public void CancelledOrderIsClosedOnTheUserStream()
     {
@@ -146,7 +145,7 @@ public class CryptoComTradingTests : IDisposable
             history.Select(h => (h.OrderId, h.Status)).OrderBy(h => h.OrderId));
     }
 
-    // Fault: the trade history's progress over full pages went below its start (it measured to - end backwards).
+    // Fault: the trade history's progress over full pages went below its start (it took end - to as the distance walked).
     [Fact]
     public void TradeHistoryProgressGrowsOverFullPages()
     {
@@ -173,7 +172,20 @@ public class CryptoComTradingTests : IDisposable
         public void Report(float value) => report(value);
     }
 
-    // An order the exchange refuses fails with its message; an order id that is not a number is refused unsent.
+    // A wrong secret is refused when the user stream is authorised, and the connection fails with the reason.
+    [Fact]
+    public void WrongSecretFailsTheUserStreamsAuthorisation()
+    {
+        var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi("key1", "other", Settings)));
+        vendors.Add(vendor);
+
+        var result = vendor.Connect(new ConnectRequestParameters());
+
+        Assert.Equal(ConnectionState.Failed, result.State);
+        Assert.Equal("bad signature", result.Message);
+    }
+
+    // An order the exchange refuses fails with the exchange's message.
     [Fact]
     public void RefusedOrderFailsWithTheExchangesMessage()
     {
