@@ -25,14 +25,28 @@ public class CryptoComTradingTests : IDisposable
 
     private TradingCompositeVendor Connect(string key, string secret, bool listen = true)
     {
-        var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi(key, secret, Settings)));
-        vendors.Add(vendor);
-        if (listen)
-            vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
-        var result = vendor.Connect(new ConnectRequestParameters());
+        var (vendor, result) = Open(key, secret, listen);
         Assert.True(result.State == ConnectionState.Connected, result.Message);
         vendor.OnConnected(CancellationToken.None);
         return vendor;
+    }
+
+    // WebSocket4Net 0.15.1 (the served version) now and then never opens a loopback socket (about 1 in 300 opens, seen
+    // without the vendor too); the part's socket gives up after 60 s, and the connection is then made once more.
+    private (TradingCompositeVendor, ConnectionResult) Open(string key, string secret, bool listen)
+    {
+        for (int attempt = 0; ; attempt++)
+        {
+            var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi(key, secret, Settings)));
+            vendors.Add(vendor);
+            if (listen)
+                vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
+            var result = vendor.Connect(new ConnectRequestParameters());
+            if (attempt > 0 || result.Message != global::CryptoComVendor.API.Connection.Constants.CannotConnectMessage)
+                return (vendor, result);
+            vendor.Disconnect();
+            vendors.Remove(vendor);
+        }
     }
 
     private T Wait<T>(Func<T, bool> match) where T : Message
@@ -176,10 +190,7 @@ public class CryptoComTradingTests : IDisposable
     [Fact]
     public void WrongSecretFailsTheUserStreamsAuthorisation()
     {
-        var vendor = new TradingCompositeVendor(new DerivativeTradingClient(new DerivativePrivateApi("key1", "other", Settings)));
-        vendors.Add(vendor);
-
-        var result = vendor.Connect(new ConnectRequestParameters());
+        var (_, result) = Open("key1", "other", false);
 
         Assert.Equal(ConnectionState.Failed, result.State);
         Assert.Equal("bad signature", result.Message);
