@@ -256,7 +256,7 @@ namespace CryptoComVendor.API.Objects.Common
 {
     internal partial class CryptoComPosition
     {
-        /// <summary>The type IsBasket compares with (absent from the sources; the value is the constant's own name).</summary>
-        internal const string BASKET_POSITION_SYMBOL_TYPE = "BASKET";
+        /// <summary>The type IsBasket compares with (absent from the repository: a marker of its name).</summary>
+        internal const string BASKET_POSITION_SYMBOL_TYPE = "{BASKET_POSITION_SYMBOL_TYPE}";
     }
 }
