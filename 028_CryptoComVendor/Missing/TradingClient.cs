@@ -6,8 +6,8 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace CryptoComVendor.Protocol.V2
 {
     /// <summary>
-    /// One market's trading client (written from Connect's and TradingCompositeVendor's calls): market data plus
-    /// signed order placement and cancellation.
+    /// The spot market's trading client (written from Connect's and TradingCompositeVendor's calls): market data plus
+    /// signed order placement and cancellation. The derivatives one is the part's trading vendor 냶냖 (TradingVendor.cs).
     /// </summary>
     internal class TradingClient : MarketDataClient
     {
@@ -49,10 +49,5 @@ namespace CryptoComVendor.Protocol.V2
         public SpotTradingClient(SpotPrivateApi api, bool isLive) : base(api, SymbolType.Crypto, s => new SpotApiClient(s)) { }
 
         protected override VendorSymbol StreamSymbol(string id) => new SpotSymbol(id);
-    }
-
-    internal class DerivativeTradingClient : TradingClient
-    {
-        public DerivativeTradingClient(DerivativePrivateApi api) : base(api, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
     }
 }
