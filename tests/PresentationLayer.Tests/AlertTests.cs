@@ -126,10 +126,9 @@ public class AlertTests
         }
     }
 
-    // WebhookCustomAction takes its content type from the hidden strings g.qf.넄낲()/넄낡(); their data is absent, so
-    // they return markers ("{넄낡}"), StringContent refuses the marker as a media type and the action logs the error
-    // instead of posting. The test runs as soon as the accessors return real text.
-    [Fact(Skip = "hidden string: the webhook's content type (g.qf.넄낡) is a marker, so no request is sent")]
+    // An alert's webhook action posts its message to its URL setting (its content type is a hidden string whose marker
+    // takes a media type's form).
+    [Fact]
     public void WebhookActionPostsToItsUrlSetting()
     {
         TestApplication.Install();

@@ -1347,7 +1347,7 @@ namespace g
     public static string 넄낙() => "{넄낙}";
     public static string 넄난() => "{넄난}";
     public static string 넄낝() => "{넄낝}";
-    public static string 넄낡() => "{넄낡}";
+    public static string 넄낡() => "marker/x-b104-b0a1"; // a marker in a media type's form: the webhook's content type
     public static string 넄낢() => "{넄낢}";
     public static string 넄낣() => "{넄낣}";
     public static string 넄낤() => "{넄낤}";
@@ -1355,7 +1355,7 @@ namespace g
     public static string 넄났() => "{넄났}";
     public static string 넄낭() => "{넄낭}";
     public static string 넄낰() => "{넄낰}";
-    public static string 넄낲() => "{넄낲}";
+    public static string 넄낲() => "marker/x-b104-b0b2"; // a marker in a media type's form: the webhook's content type
     public static string 넄낳() => "{넄낳}";
     public static string 넄낵() => "{넄낵}";
     public static string 넄낶() => "{넄낶}";
