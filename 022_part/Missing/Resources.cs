@@ -71,6 +71,8 @@ internal static class Resources
 
     public static string AccountFeedFutures => "{AccountFeedFutures}";
 
+    public static string BinanceCom => "{BinanceCom}";
+
     public static string AccountGroupActiveData => "{AccountGroupActiveData}";
 
     public static string Balance => "{Balance}";

@@ -10,12 +10,16 @@ using StreamConnectionManager.Abstractions;
 using StreamConnectionManager.Models;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
+using HistoryGateway.Client.Models;
 
 /// <summary>
 /// Base of the market data sub-vendors (SpotMarketDataVendor, 낗냞 futures, MarginMarketDataVendor): on connect it
 /// loads the exchange info into the context's cache and joins the market stream manager; it gives the symbols,
 /// assets, exchanges and symbol types of the cache, subscribes and unsubscribes the streams its subclasses name for
-/// a symbol, turns stream messages into the platform's messages and loads history bars from the candles.
+/// a symbol, turns stream messages into the platform's messages and loads history bars from the candles. It connects
+/// 064's external history source (the older base's way, BinanceMarketDataVendorBase): ticks older than its native
+/// period and volume analysis come from the program's history service, newer ticks from the exchange.
 /// </summary>
 internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor, IHistoryVendor, IVolumeAnalysisVendor, IStreamListener
 {
@@ -65,6 +69,18 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
         this.Context.Cache.ExchangeInfo = exchangeInfo;
         this.streamManager = StreamConnectionManagerFactory.RegisterListener(this, this.config);
         this.Disconnected = false;
+        if (this.ExternalMarketDataVendor != null)
+        {
+            var quoteQPDMask = QClientProvidedData.Quote | QClientProvidedData.Level2 | QClientProvidedData.DayBar | QClientProvidedData.VolumeAnalysis;
+            // Realtime trades are taken from the external vendor only when the settings select it.
+            if (this.Context.Settings.RealtimeTradesSource == 낙.낙냦.낒냰낻)
+                quoteQPDMask |= QClientProvidedData.Last;
+            // A failure of the external vendor does not fail the connection; it is only reported.
+            var cr = this.ExternalMarketDataVendor.Connect(parameters, external => external.FeedName == this.Context.Settings.FeedName, quoteQPDMask);
+            if (cr.State != ConnectionState.Connected)
+                this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(cr.Message));
+            this.ExternalMarketDataVendor.NewMessage += this.OnExternalVendorMessage;
+        }
 
         return base.Connect(parameters);
     }
@@ -78,6 +94,8 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
         }
 
         this.orderBooks.Clear();
+        if (this.ExternalMarketDataVendor != null)
+            this.ExternalMarketDataVendor.NewMessage -= this.OnExternalVendorMessage;
         this.ExternalMarketDataVendor?.Disconnect();
         this.Disconnected = true;
 
@@ -137,7 +155,11 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
                 break;
             case BinanceTrade trade:
                 this.Context.Cache.LastTrade[trade.Symbol] = trade;
-                this.PushMessage(this.Factory.낿(trade));
+                var last = this.Factory.낿(trade);
+                // Kept for the tick history's newest part (a storage exists while the symbol's trades are subscribed).
+                if (this.Context.Cache.LastStorages.TryGetValue(last.SymbolId, out var storage))
+                    storage.Put(last);
+                this.PushMessage(last);
                 break;
             case BinanceOrderBookTicker bookTicker:
                 this.PushMessage(this.Factory.낿(bookTicker, Core.Instance.TimeUtils.DateTimeUtcNow));
@@ -161,17 +183,22 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
 
     public override HistoryMetadata GetHistoryMetadata(CancellationToken cancellation) => new()
     {
-        AllowedAggregations = new[] { HistoryAggregationIds.Time },
+        AllowedAggregations = new[] { HistoryAggregationIds.Time, HistoryAggregationIds.Tick },
         AllowedPeriodsHistoryAggregationTime = new[]
         {
             Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.DAY1, Period.WEEK1,
         },
         AllowedHistoryTypesHistoryAggregationTime = new[] { HistoryType.Last },
+        AllowedHistoryTypesHistoryAggregationTick = new[] { HistoryType.Last },
         DownloadingStep = TimeSpan.FromDays(1),
+        DownloadingStep_Tick = TimeSpan.FromHours(1),
     };
 
     public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters)
     {
+        if (requestParameters.Aggregation is HistoryAggregationTick)
+            return this.ExternalMarketDataVendor != null ? this.ExternalMarketDataVendor.LoadHistory(requestParameters, this.LoadTickHistory) : this.LoadTickHistory(requestParameters);
+
         var items = new List<IHistoryItem>();
         var interval = requestParameters.Aggregation is HistoryAggregationTime time ? ToInterval(time.Period) : null;
         if (interval == null)
@@ -203,6 +230,79 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
             if (bars.Length < CandlesPerRequest)
                 break;
             start = bars[^1].OpenTime + 1;
+        }
+    }
+
+    /// <summary>
+    /// The exchange's ticks of the request (its aggregated trades, 1000 a page), then the symbol's stored realtime
+    /// trades after them; a storage covering the whole request answers alone.
+    /// </summary>
+    private IList<IHistoryItem> LoadTickHistory(HistoryRequestParameters requestParameters)
+    {
+        var result = new List<IHistoryItem>();
+        var items = Array.Empty<Last>();
+        var interval = Interval<DateTime>.Default;
+        if (this.Context.Cache.LastStorages.TryGetValue(requestParameters.SymbolId, out var storage) && storage.TryGet(requestParameters.Interval, ref items, ref interval))
+        {
+            if (interval == Interval<DateTime>.Default)
+                return items.Select(p => new HistoryItemLast(p)).ToList<IHistoryItem>();
+            requestParameters.Interval = interval;
+        }
+
+        var (start, end, token) = (requestParameters.FromTime, requestParameters.ToTime, requestParameters.CancellationToken);
+        var s = start.ToUnixMilliseconds();
+        var e = end.ToUnixMilliseconds();
+        var maxTradeId = 0L;
+        while (s < e)
+        {
+            var response = 낙.낙내.낿(this.ApiClient.GetAggregatedTradesHistoryAsync(new()
+            {
+                Symbol = requestParameters.SymbolId, StartTime = s, Limit = 1000,
+            }, BinanceRequestPriority.Medium, token), out var error);
+            if (error != null)
+            {
+                this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(error.ToString()));
+                break;
+            }
+            if (response?.LastOrDefault() is not { } l)
+                break;
+            // Paging resumes 1 ms after the last returned trade; trades past the requested end are cut off.
+            s = l.Time + 1;
+            foreach (var r in response)
+            {
+                if (r.Time > e)
+                    break;
+                maxTradeId = r.Id;
+                result.Add(this.Factory.CreateHistoryItem(r, result.LastOrDefault()));
+            }
+        }
+
+        // Stored realtime trades are appended after the REST history, those the history already holds skipped.
+        foreach (var m in items)
+        {
+            if (maxTradeId != 0L && long.TryParse(m.TradeId, out var id) && id <= maxTradeId)
+                continue;
+            maxTradeId = 0L;
+            var lastHistoryItem = new HistoryItemLast(m);
+            if (result.LastOrDefault() is { } last && last.TicksLeft >= lastHistoryItem.TicksLeft)
+                lastHistoryItem.TicksLeft = last.TicksLeft + 1;
+            result.Add(lastHistoryItem);
+        }
+        return result;
+    }
+
+    public override VolumeAnalysisMetadata GetVolumeAnalysisMetadata() => this.ExternalMarketDataVendor?.GetVolumeAnalysisMetadata() ?? base.GetVolumeAnalysisMetadata();
+
+    public override VendorVolumeAnalysisByPeriodResponse LoadVolumeAnalysis(VolumeAnalysisByPeriodRequestParameters requestParameters) => this.ExternalMarketDataVendor?.LoadVolumeAnalysis(requestParameters);
+
+    /// <summary>A trade of the external vendor (when it is the realtime trades source): stored and pushed as the exchange's.</summary>
+    private void OnExternalVendorMessage(object sender, VendorEventArgs args)
+    {
+        if (args.Message is Last last)
+        {
+            if (this.Context.Cache.LastStorages.TryGetValue(last.SymbolId, out var storage))
+                storage.Put(last);
+            this.PushMessage(last);
         }
     }
 

@@ -43,6 +43,18 @@ internal class 낗냴 : 낗납
         return this;
     }
 
+    /// <summary>
+    /// The spot feed: the history service's instruments of this feed are the ones 064 serves (the older spot settings'
+    /// Loc.BinanceCom; a marker here).
+    /// </summary>
+    public override 낙.낙냛 낒()
+    {
+        base.낒();
+        this.낒냺냜.FeedName = global::BinanceVendor.Resources.BinanceCom;
+
+        return this;
+    }
+
     /// <summary>The exchange's spot stream limits: 5 requests a second, 1024 streams a connection.</summary>
     public override 낙.낙냛 넌()
     {

@@ -74,6 +74,15 @@ internal partial class 낙널
         AggressorFlag = trade.IsBuyerMarketMaker ? AggressorFlag.Sell : AggressorFlag.Buy,
     };
 
+    /// <summary>A tick of the exchange's trade history (the older factory's CreateHistoryItem); one not after the previous tick is put a tick after it.</summary>
+    public virtual HistoryItemLast CreateHistoryItem(BinanceTrade trade, IHistoryItem previous)
+    {
+        var item = new HistoryItemLast(this.낿(trade));
+        if (previous != null && previous.TicksLeft >= item.TicksLeft)
+            item.TicksLeft = previous.TicksLeft + 1;
+        return item;
+    }
+
     /// <summary>The day's statistics of a 24-hour ticker (a snapshot when loaded by REST, an update from the stream).</summary>
     public virtual DayBar 낿(BinanceTicker ticker, bool isSnapshot = false)
     {

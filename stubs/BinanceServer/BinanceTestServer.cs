@@ -80,6 +80,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         Rest("GET", "/api/v3/exchangeInfo", 20, _ => ExchangeInfo());
         Rest("GET", "/api/v3/depth", 5, ctx => Depth(ctx));
         Rest("GET", "/api/v3/klines", 2, ctx => Klines(ctx));
+        Rest("GET", "/api/v3/aggTrades", 4, ctx => AggTrades(ctx));
         Rest("GET", "/api/v3/ticker/24hr", 80, _ => new JsonArray(Market.Symbols.Values.Select(s => Ticker24h(s)).ToArray()));
         Rest("GET", "/api/v3/ticker/price", 4, _ => new JsonArray(Market.Symbols.Values.Select(s => (JsonNode)new JsonObject { ["symbol"] = s.Symbol, ["price"] = D(s.Mid) }).ToArray()));
 
@@ -244,6 +245,22 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         return new JsonArray(Market.Bars(s, interval, start, end, limit).Select(b => (JsonNode)new JsonArray(
             b.OpenTime, D(b.Open), D(b.High), D(b.Low), D(b.Close), D(b.Volume), b.CloseTime,
             D(b.Volume * b.Close), b.Trades, D(b.Volume / 2), D(b.Volume / 2 * b.Close), "0")).ToArray());
+    }
+
+    /// <summary>
+    /// Aggregated trades from startTime (default: an hour ago) up to endTime or now: one a minute, at the minute's price,
+    /// the taker selling on odd minutes; at most limit (500 by default, 1000 at most).
+    /// </summary>
+    private JsonNode AggTrades(HttpContext ctx)
+    {
+        var s = Trading.GetSymbol(ctx.Request.Query["symbol"]);
+        var start = long.TryParse(ctx.Request.Query["startTime"], out var st) ? st : Now - 3_600_000;
+        var end = long.TryParse(ctx.Request.Query["endTime"], out var en) ? Math.Min(en, Now) : Now;
+        var limit = int.TryParse(ctx.Request.Query["limit"], out var l) ? Math.Clamp(l, 1, 1000) : 500;
+        var trades = new JsonArray();
+        for (var t = (start + 59_999) / 60_000 * 60_000; t <= end && trades.Count < limit; t += 60_000)
+            trades.Add(new JsonObject { ["a"] = t / 60_000, ["p"] = D(Market.PriceAt(s, t, 60_000)), ["q"] = D(s.Step * 100), ["f"] = t / 60_000, ["l"] = t / 60_000, ["T"] = t, ["m"] = t / 60_000 % 2 == 1 });
+        return trades;
     }
 
     /// <summary>24-hour statistics of a symbol, from its hourly bars of the last day and its book's best levels.</summary>
