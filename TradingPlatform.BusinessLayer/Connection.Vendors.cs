@@ -24,7 +24,10 @@ public partial class Connection
 
         var types = this.Vendor.GetAllowedOrderTypes(token) ?? new List<OrderType>();
         foreach (var type in types)
+        {
             type.ConnectionId = this.Id;
+            type.BalanceCalculatorFactory ??= this.Vendor;
+        }
         this.orderTypes = types;
         this.HistoryMetaData = this.Vendor.GetHistoryMetadata(token) ?? new HistoryMetadata();
     }

@@ -5,7 +5,8 @@ public abstract partial class OrderType
 {
     public virtual string Abbreviation => this.Name;
 
-    public IBalanceCalculatorFactory BalanceCalculatorFactory { get; protected set; }
+    /// <summary>Makes the order form's balance calculators (where the type names none, its connection's vendor).</summary>
+    public IBalanceCalculatorFactory BalanceCalculatorFactory { get; protected internal set; }
 
     /// <summary>The price an order of this type fills at: its limit or trigger price, or the market's side for market orders.</summary>
     public virtual double GetFillPrice(OrderRequestParameters parameters) => this.Behavior switch

@@ -26,3 +26,7 @@ global using 낗너 = BinanceVendor.Business.Factories.Workers.BinanceFactoryAcc
 global using BinanceTradingVendorBase = 낗.낗낭;
 global using AccountMessageFactory = 낙.AccountFactoryWorker;
 global using AccountMessageContext = 낙.낙낱;
+// 022 balance calculators: the COIN-M builder's futures balance calculator (the base asset's balance, the contract's
+// notional value over the price: the margin in coin).
+global using BalanceCalculatorFactory = 낙.BalanceCalculatorFactory;
+global using 낗넎 = BinanceVendor.BalanceCalculators.UmCurrent.UmCurrentBalanceCalculator;

@@ -160,8 +160,9 @@ internal class 낗냖 : 낗납
     /// <summary>
     /// The futures trading vendor (BinanceOrderVendor, 낗냼), only for the trading connection type (as COIN-M): positions,
     /// leverage, the futures account, orders, on the account's listen-key stream (the base step 낷). The account's
-    /// trade and order history pager (__.8.cs) and the futures balance calculators stand on bases absent from the
-    /// sources and are not in the build: no history loading strategies, no balance calculator factory.
+    /// trade and order history pager (__.8.cs) stands on a base absent from the sources and is not in the build: no
+    /// history loading strategies. The balance calculators (as COIN-M's factory gives them) are the futures balance
+    /// calculator's: the initial margin in the symbol's quoting currency.
     /// </summary>
     public override 낙.낙냛 냭()
     {
@@ -175,6 +176,7 @@ internal class 낗냖 : 낗납
             Factory = this.낒냺냁,
             SymbolVendor = this.낒냺낔,
             AccountCalculator = new global::BinanceVendor.BinanceAccountCalculator(this.낒냺냻),
+            BalanceCalculatorFactory = (symbol, account) => new 낙.FuturesBalanceCalculator(this.낒냺냻),
             AccountStreamProcessor = this.낒냺냱,
         };
 

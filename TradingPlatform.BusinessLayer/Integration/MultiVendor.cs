@@ -118,6 +118,8 @@ public abstract class MultiVendor : Vendor
 
     public override PnL CalculatePnL(PnLRequestParameters parameters) => (this.tradingVendor as Vendor)?.CalculatePnL(parameters) ?? base.CalculatePnL(parameters);
 
+    protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => (this.tradingVendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => this.tradingVendor != null ? this.tradingVendor.PlaceOrder(parameters) : base.PlaceOrder(parameters);
 
     public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) => this.tradingVendor != null ? this.tradingVendor.ModifyOrder(parameters) : base.ModifyOrder(parameters);

@@ -146,6 +146,24 @@ public sealed class CoinFuturesTests
         Assert.Contains("DELETE /dapi/v1/order", fixture.Server.Requests);
     }
 
+    // Branch: a COIN-M contract's calculator reckons the margin in coin, contracts x contract size / price / leverage:
+    // 10 contracts of 100 USD at 30000 with leverage 20 take 1/600 BTC.
+    [Fact]
+    public void The_order_entrys_balance_calculator_gives_a_contracts_margin_in_coin()
+    {
+        var connection = Trading();
+        var perp = connection.BusinessObjects.GetSymbol("BTCUSD_PERP");
+        SpotFixture.WaitFor(() => perp.AdditionalInfo?.TryGetItem("{낭낳}", out _) == true, "the contract's leverage");
+
+        using var calculator = connection.OrderTypes.First().BalanceCalculatorFactory.Invoke(perp, connection.BusinessObjects.Accounts.Single());
+        calculator.Populate(Array.Empty<SettingItem>(), new PlaceOrderRequestParameters
+        {
+            Symbol = perp, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 30000, Quantity = 10,
+        });
+
+        Assert.Equal(10 * 100 / 30000d / 20, Assert.IsAssignableFrom<MultiAssetBalanceCalculator>(calculator).Total, 12);
+    }
+
     // 10000 contracts of 100 USD at 30000 with leverage 20 need 1.67 BTC of margin; the wallet holds 1 BTC.
     [Fact]
     public void An_order_beyond_the_free_coin_margin_fails_with_the_exchanges_message()

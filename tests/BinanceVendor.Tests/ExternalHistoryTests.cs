@@ -22,6 +22,10 @@ public sealed class ExternalHistoryTests
     [Fact]
     public void Tick_history_joins_the_history_servers_old_ticks_with_the_exchanges_newer_ones()
     {
+        // The history vendor caches the day files it downloads under the temp folder: a fresh one, so no earlier run's.
+        var temp = Path.Combine(Path.GetTempPath(), "BinanceVendorTests-" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(temp);
+        Environment.SetEnvironmentVariable("TMPDIR", temp);
         using var history = new DayFilesServer();
         history.AddFile("instruments", "Id,Name,LocalId,FeedName\nH1,BTC/USDT,BTCUSDT,{BinanceCom}\nH2,ETH/USDT,ETHUSDT,other feed\n");
         var now = DateTime.UtcNow;

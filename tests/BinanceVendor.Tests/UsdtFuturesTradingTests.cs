@@ -86,6 +86,24 @@ public sealed class UsdtFuturesTradingTests
         Assert.Contains("DELETE /fapi/v1/order", fixture.Server.Requests);
     }
 
+    // Job: the order entry's balance calculator (its order type's factory: the vendor's USDT-M futures calculator) gives
+    // an order's initial margin, price x quantity / leverage: 0.5 BTC at 30000 with leverage 20 takes 750 USDT.
+    [Fact]
+    public void The_order_entrys_balance_calculator_gives_the_orders_initial_margin()
+    {
+        var connection = Trading();
+        var btc = connection.BusinessObjects.GetSymbol("BTCUSDT");
+        SpotFixture.WaitFor(() => btc.AdditionalInfo?.TryGetItem("{낭낳}", out _) == true, "the symbol's leverage");
+
+        using var calculator = connection.OrderTypes.First().BalanceCalculatorFactory.Invoke(btc, connection.BusinessObjects.Accounts.Single());
+        calculator.Populate(Array.Empty<SettingItem>(), new PlaceOrderRequestParameters
+        {
+            Symbol = btc, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 30000, Quantity = 0.5,
+        });
+
+        Assert.Equal(750, Assert.IsAssignableFrom<MultiAssetBalanceCalculator>(calculator).Total, 9);
+    }
+
     [Fact]
     public void An_order_beyond_the_free_margin_fails_with_the_exchanges_message()
     {

@@ -106,6 +106,6 @@ internal class MarginBalanceCalculator : MultiAssetBalanceCalculator
 
 		// The borrowable amount is added only when the side-effect setting allows borrowing.
 		// Otherwise maxBorrowable stays null and adds zero.
-		return available + (maxBorrowable?.Amount ?? default);
+		return available + (double)(maxBorrowable?.Amount ?? default);
 	}
 }

@@ -31,6 +31,8 @@ namespace 낗
 
 		public BalanceCalculatorFactory BalanceCalculatorFactory { get; init; }
 
+		protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => this.BalanceCalculatorFactory?.Invoke(symbol, account);
+
 		public bool IsGttAllowed { get; init; }
 
 		public 낙.낙냅 AccountStreamProcessor { get; init; }

@@ -174,13 +174,14 @@ namespace 낗
             var benifit = new BinanceMaxBorrowableProvider(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺냻.ConnectionCancellation);
             (this.낒냺냁 as 낗낷)?.낿(benifit);
 
-#if BINANCE_HISTORY_LOADER
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {
                 // Every symbol and account pair gets a new calculator, but they all share the
                 // cache and the borrowable provider.
                 return new 낙.낙나(this.낒냺냻.Cache, benifit);
             }
+
+#if BINANCE_HISTORY_LOADER
 
             // Unlike coin futures, the start time here is passed through without clamping.
             낙.낙냫<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
@@ -225,8 +226,8 @@ namespace 낗
                 Factory = this.낒냺냁,
                 SymbolVendor = this.낒냺낔,
                 MaxBorrowableProvider = benifit,
-#if BINANCE_HISTORY_LOADER
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
+#if BINANCE_HISTORY_LOADER
                 AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
                 AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
 #endif

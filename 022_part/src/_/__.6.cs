@@ -220,18 +220,22 @@ namespace 낗
             if (this.낒냺낵.ConnectionType != a.co.냡())
                 return this;
 
+            IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
+            {
+#if BINANCE_PORTFOLIO_MARGIN
+                if (!this.낒냺낵.IsPortfolioMargin)
+#endif
+                    return new 낗넎(this.낒냺냻);
+#if BINANCE_PORTFOLIO_MARGIN
+                else
+                    return new 낗냤(this.낒냺냻, this.낒냺냜.EventsRoute);
+#endif
+            }
+
 #if BINANCE_HISTORY_LOADER
             // Account history is never requested from more than 180 days before now. For example,
             // a start time of 0 is raised to now minus 15,552,000,000 ms.
             long reserveHistoryTimeMs = (long)TimeSpan.FromDays(180).TotalMilliseconds;
-
-            IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
-            {
-                if (!this.낒냺낵.IsPortfolioMargin)
-                    return new 낗넎(this.낒냺냻);
-                else
-                    return new 낗냤(this.낒냺냻, this.낒냺냜.EventsRoute);
-            }
 
             낙.낙냫<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
@@ -283,8 +287,8 @@ namespace 낗
                 Factory = this.낒냺냁,
                 SymbolVendor = this.낒냺낔,
                 AccountCalculator = new 낗낙(this.낒냺냻),
-#if BINANCE_HISTORY_LOADER
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
+#if BINANCE_HISTORY_LOADER
                 AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
                 AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
 #endif

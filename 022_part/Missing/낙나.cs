@@ -1,0 +1,6 @@
+namespace 낙;
+
+using BinanceVendor.Business;
+
+/// <summary>The margin balance calculator (MarginBalanceCalculator) under the hidden name the margin builder gives it.</summary>
+internal sealed class 낙나(낙낪 context, BinanceMaxBorrowableProvider maxBorrowableProvider) : MarginBalanceCalculator(context, maxBorrowableProvider);
