@@ -62,5 +62,6 @@ namespace QuaroTro
         public override TradesHistoryMetadata GetTradesMetadata() => integration.GetTradesMetadata();
         public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => integration.GetTrades(parameters);
         public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => integration.GetOrdersHistory(parameters);
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => ((IBalanceCalculatorFactory)integration).CreateBalanceCalculator(symbol, account);
     }
 }

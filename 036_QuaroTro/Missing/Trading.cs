@@ -30,6 +30,8 @@ global using RabbitModifyOrder = QuaroTro.API.Infrastructure.AmendOrderInfo;
 global using RabbitLinker = QuaroTro.VendorScaffolding.Credentials.VendorCredentials;
 global using RabbitWsRequest = QuaroTro.API.Messages.SubscriptionRequest;
 global using RabbitWsSubscribe = QuaroTro.API.Messages.ChannelPayload;
+global using 냂낔 = QuaroTro.API.IPlatformDependentVendorIntegration;
+global using QuavaBexIntegationBalanceCalculator = 냂.QuavaBexBalanceCalculator;
 using System.Text.Json;
 using QuaroTro.API.Infrastructure;
 using QuaroTro.API.Messages;

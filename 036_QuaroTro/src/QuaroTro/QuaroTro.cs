@@ -348,5 +348,12 @@ namespace QuaroTro
         public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) {
             return internalVendor?.GetOrdersHistory(parameters);
         }
+
+        /// <summary>
+        /// Allows to create the order types' balance calculators
+        /// </summary>
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) {
+            return (internalVendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+        }
     }
 }

@@ -12,13 +12,13 @@ namespace 냂
         /// the balance currency.
         /// </summary>
         protected override double? GetAvailableForOrder() =>
-            CurrentAccount is null ? null : vendor.낿(CurrentAccount.Id, BalanceCurrency);
+            CurrentAccount is null ? null : vendor.GetBalance(CurrentAccount.Id, BalanceCurrency);
 
         /// <summary>
         /// Leverage needs both an account and a symbol; either missing yields null.
         /// </summary>
         protected override int? GetLeverage() => CurrentAccount is null || CurrentSymbol is null
             ? null
-            : (int?)vendor.낒(CurrentAccount.Id, CurrentSymbol.Id);
+            : (int?)vendor.GetLeverage(CurrentAccount.Id, CurrentSymbol.Id);
     }
 }

@@ -1073,12 +1073,10 @@ namespace QuaroTro.Integration
 			return mess != null;
 		}
 
-#if QUAVABEX_BALANCE_CALCULATOR
 		protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
 		{
 			return new QuavaBexIntegationBalanceCalculator(this);
 		}
-#endif
 
 		double? IPlatformDependentVendorIntegration.GetBalance(string accountId, string assetId)
 		{
