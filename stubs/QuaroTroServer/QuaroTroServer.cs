@@ -11,7 +11,7 @@
 // RestUrl: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
 // (place, amend, cancel; answers [order]), GET {OrdersEndpoint} and {FillsEndpoint} (the orders and fills
 // timed in range, paged), GET {BalanceOperationsEndpoint} (the operations of the type in range), DELETE {CancelAllEndpoint}; other signed GETs answer
-// "ok". A limit or stop order rests until Fill; a market order fills at once at the market's last price. Each change
+// "ok". The profile carries its leverage per market (SetLeverage). A limit or stop order rests until Fill; a market order fills at once at the market's last price. Each change
 // is pushed, as {"data":{profile fields, orders, positions, fills}}, on "{AccountChannel}{ChannelSeparator}<profile id>"
 // (subscribable by a session authorised with the private token). One position per market (netted); closing part of it
 // adds the gain to the balance.
@@ -167,6 +167,7 @@ public class QuavaBexTestServer : LocalServer
     private readonly List<JsonObject> history = new();
     private readonly List<JsonObject> operations = new();
     private readonly Dictionary<string, double> lastPrices = new();
+    private readonly Dictionary<string, double> leverage = new();
     private double balance = 1000;
     private long sequence;
 
@@ -189,6 +190,16 @@ public class QuavaBexTestServer : LocalServer
     /// <summary>The price market orders of the market fill at.</summary>
     public void SetLastPrice(string market, double price) { lock (locker) lastPrices[market] = price; }
 
+    /// <summary>The profile's leverage on the market (pushed with the profile).</summary>
+    public void SetLeverage(string market, double value)
+    {
+        lock (locker)
+        {
+            leverage[market] = value;
+            Publish("{AccountChannel}{ChannelSeparator}" + ProfileId, new JsonObject { ["data"] = Profile(Array.Empty<JsonObject>(), Array.Empty<JsonObject>(), null) });
+        }
+    }
+
     /// <summary>The items timed within the request's start and end (µs), one page of them.</summary>
     private static HttpResponseData InRange(IEnumerable<JsonObject> items, IReadOnlyDictionary<string, string> p)
     {
@@ -207,7 +218,7 @@ public class QuavaBexTestServer : LocalServer
     private JsonObject Profile(IEnumerable<JsonObject> changedOrders, IEnumerable<JsonObject> changedPositions, IEnumerable<JsonObject> newFills) => new()
     {
         ["id"] = ProfileId, ["profile_type"] = "cross", ["status"] = "active", ["balance"] = balance, ["withdrawable_balance"] = balance, ["account_equity"] = balance,
-        ["leverage"] = new JsonObject(), ["orders"] = new JsonArray(changedOrders.Select(o => (JsonNode)o.DeepClone()).ToArray()),
+        ["leverage"] = new JsonObject(leverage.Select(l => KeyValuePair.Create(l.Key, (JsonNode)l.Value))), ["orders"] = new JsonArray(changedOrders.Select(o => (JsonNode)o.DeepClone()).ToArray()),
         ["positions"] = new JsonArray(changedPositions.Select(o => (JsonNode)o.DeepClone()).ToArray()),
         ["fills"] = new JsonArray((newFills ?? Array.Empty<JsonObject>()).Select(o => (JsonNode)o.DeepClone()).ToArray())
     };

@@ -67,6 +67,7 @@ public sealed class BehindGuardQuaroTro : Vendor
     public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) => vendor.ModifyOrder(parameters);
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => vendor.CancelOrder(parameters);
     public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => vendor.ClosePosition(parameters);
+    protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => ((IBalanceCalculatorFactory)vendor).CreateBalanceCalculator(symbol, account);
     public override void SubscribeSymbol(SubscribeQuotesParameters parameters) => vendor.SubscribeSymbol(parameters);
     public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters) => vendor.UnSubscribeSymbol(parameters);
     public override HistoryMetadata GetHistoryMetadata(CancellationToken token) => vendor.GetHistoryMetadata(token);

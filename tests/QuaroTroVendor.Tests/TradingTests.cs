@@ -13,6 +13,7 @@ public sealed class QuaroTroTradingFixture : IDisposable
     public QuaroTroTradingFixture()
     {
         Server.AddMarket("BTC-USD", "BTC", "USD", "perpetual", 0.001, 0.5);
+        Server.SetLeverage("BTC-USD", 5);
         Core.Instance.Initialize();
         // tried again where the WebSocket library's open hung (see QuaroTroVendorTests.Connected)
         for (var attempt = 1; ; attempt++)
@@ -187,6 +188,45 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
         form.Single(s => s.Name == "Comment").Value = "note-1";
         var placed = fixture.PlaceLimit(Side.Buy, 90, 0.01, form);
         Assert.Equal("note-1", WaitForOrder(placed.OrderId).Comment);
+    }
+
+    private MultiAssetBalanceCalculator Calculator(Side side, double price, double quantity)
+    {
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTC-USD");
+        var calculator = fixture.Connection.OrderTypes.First().BalanceCalculatorFactory.Invoke(symbol, fixture.Account);
+        calculator.Populate(Array.Empty<SettingItem>(), new PlaceOrderRequestParameters
+        {
+            Symbol = symbol, Account = fixture.Account, Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = quantity
+        });
+        return Assert.IsAssignableFrom<MultiAssetBalanceCalculator>(calculator);
+    }
+
+    // balance calculator: the order entry's calculator (its order type's factory: the vendor's QuavaBex calculator) gives the
+    // order's margin, price x quantity / the profile's leverage on the market: 0.5 BTC at 100 with leverage 5 takes 10 USD
+    [Fact]
+    public void OrderEntryCalculator_GivesTheOrdersMargin()
+    {
+        using var calculator = Calculator(Side.Buy, 100, 0.5);
+        Assert.Equal(10, calculator.Total, 9);
+    }
+
+    // the leverage branch: a leverage change the exchange pushes with the profile reaches an open form's calculator (a sell
+    // too takes USD margin), its margin reckoned again on the new leverage
+    [Fact]
+    public void OrderEntryCalculator_MarginFollowsTheLeverageChange()
+    {
+        using var calculator = Calculator(Side.Sell, 200, 0.5);
+        Assert.Equal(20, calculator.Total, 9);
+        try
+        {
+            fixture.Server.SetLeverage("BTC-USD", 10);
+            QuaroTroTradingFixture.WaitFor(() => calculator.Total == 10, "the margin on leverage 10");
+        }
+        finally
+        {
+            fixture.Server.SetLeverage("BTC-USD", 5);
+        }
+        QuaroTroTradingFixture.WaitFor(() => calculator.Total == 20, "the margin on leverage 5 again");
     }
 
     // error path: an order the exchange refuses is refused with its message and nothing is listed

@@ -159,7 +159,7 @@ namespace QuaroTro.Connection { using System.Collections.Generic; using TradingP
                 AllowCalculateRealtimeChange = false, AllowCalculateRealtimeTicks = false, AllowCalculateRealtimeVolume = false, AllowCalculateRealtimeTrades = false, AllowAbbreviatePriceByTickSize = true
             }; return symbol != null;
         }
-        protected virtual IBalanceCalculator? CreateBalanceCalculator(Symbol symbol, Account account) => null;
+        protected override IBalanceCalculator? CreateBalanceCalculator(Symbol symbol, Account account) => null;
         protected bool TryCreateAsset(string assetId, out MessageAsset asset) {
             asset = new MessageAsset() { Id = assetId, Name = assetId, Description = assetId, MinimumChange = 1E-8 }; return asset != null;
         }
