@@ -44,8 +44,9 @@ public class AdvancedAlertScreenTests
         SymbolAdditionalInfo = [new AdditionalInfoItemBasic { Id = "fairPrice", NameKey = "Fair price", DataType = ComparingType.Double, Value = fairPrice }],
     });
 
+    // Job: the advanced editor builds two joined conditions, saves them as a monitor the manager lists, and it fires once.
     [Fact]
-    public void A_condition_built_in_the_advanced_editor_is_saved_as_a_monitor_that_fires_when_it_holds()
+    public void Two_conditions_joined_in_the_advanced_editor_are_saved_as_a_monitor_that_fires_once_when_both_hold()
     {
         var manager = new HostAlertsManager();
         ManagerScreenTests.SetHostService("Alerts", manager);
@@ -72,16 +73,34 @@ public class AdvancedAlertScreenTests
             Edit(row, "condition", s => s.Value = ExpressionOperandCondition.CrossAbove.GetDescription());
             Edit(row, "rightOperandMainSettings", g => ((IList<SettingItem>)g.Value).Single().Value = 101d);
 
+            // "AND": the list's add button adds a default row; the user sets it to the symbol's fair price below 105
+            var list = (TemplateViewController)((System.Collections.IEnumerable)Field(Field(Field(screen, "View", typeof(AlertMonitorScreen)), "containerViewController"), "expressionListControllers")).Cast<object>().Single();
+            Headless.Raise(screen.Window.Browser, list.ElementId + "{ExpressionListViewController.AddItemId}text");
+            var second = Rows(screen)[1];
+            Assert.False(second.IsFirst);
+            Edit(second, "leftOperandMainSettings", g => ((IList<SettingItem>)g.Value).OfType<SettingItemSymbol>().Single().Value = symbol);
+            Edit(second, "leftOperandMainSettings", g => ((IList<SettingItem>)g.Value).OfType<SettingItemSelectorLocalized>().Single().Value = "fairPrice");
+            Edit(second, "condition", s => s.Value = ExpressionOperandCondition.Less.GetDescription());
+            Edit(second, "rightOperandMainSettings", g => ((IList<SettingItem>)g.Value).Single().Value = 105d);
+            Assert.Equal(2, Assert.Single(parameters.ExpressionContainer.ExpressionLists).Expressions.Count);
+
             // save: the manager creates and starts the monitor
             Headless.Raise(screen.Window.Browser, "savetext");
             var monitor = Assert.Single(manager);
             // the manager's edit of it opens this editor again (a saved advanced monitor names its type ADVANCED)
             Assert.Equal("AdvancedAlertScreen", AlertsManagerPanel.ViewModel.AlertsManagerViewModel.GetScreenName(monitor));
 
-            SendSymbol(vendor, "ADV", 100.5);
+            // crossing 101 up to 106 is not below 105: no alert; from 100 to 102 both hold: one alert, and the monitor stops
+            foreach (var price in new[] { 100.5, 106, 100 })
+                SendSymbol(vendor, "ADV", price);
             Assert.Equal(default, monitor.LastFiredAt);
             SendSymbol(vendor, "ADV", 102);
             Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Contains("ADV above 101"); }, 5000));
+            Assert.Equal(AlertMonitorStatus.Detached, monitor.Status);
+            SendSymbol(vendor, "ADV", 100);
+            SendSymbol(vendor, "ADV", 103);
+            lock (alerts)
+                Assert.Single(alerts, "ADV above 101");
         }
         finally
         {
@@ -92,6 +111,7 @@ public class AdvancedAlertScreenTests
         }
     }
 
+    // Rule: removing the last row of the only list removes the list too (RemoveLastBracketController).
     [Fact]
     public void The_remove_button_of_the_only_condition_row_empties_the_alerts_condition()
     {
