@@ -29,6 +29,13 @@ public class AdvancedAlertScreenTests
         return lists.Cast<object>().SelectMany(l => (List<ExpressionTemplateViewController>)Field(l, "controllers")).ToList();
     }
 
+    /// <summary>The "add" button of the screen's only list: a default row joins the list (AND).</summary>
+    private static void AddRow(AdvancedAlertMonitorScreen screen)
+    {
+        var list = (TemplateViewController)((System.Collections.IEnumerable)Field(Field(Field(screen, "View", typeof(AlertMonitorScreen)), "containerViewController"), "expressionListControllers")).Cast<object>().Single();
+        Headless.Raise(screen.Window.Browser, list.ElementId + "{ExpressionListViewController.AddItemId}text");
+    }
+
     /// <summary>A row's setting as its editor writes it back: the changed item (or its group) to the row's builder.</summary>
     private static void Edit(ExpressionTemplateViewController row, string name, Action<SettingItem> change)
     {
@@ -74,8 +81,7 @@ public class AdvancedAlertScreenTests
             Edit(row, "rightOperandMainSettings", g => ((IList<SettingItem>)g.Value).Single().Value = 101d);
 
             // "AND": the list's add button adds a default row; the user sets it to the symbol's fair price below 105
-            var list = (TemplateViewController)((System.Collections.IEnumerable)Field(Field(Field(screen, "View", typeof(AlertMonitorScreen)), "containerViewController"), "expressionListControllers")).Cast<object>().Single();
-            Headless.Raise(screen.Window.Browser, list.ElementId + "{ExpressionListViewController.AddItemId}text");
+            AddRow(screen);
             var second = Rows(screen)[1];
             Assert.False(second.IsFirst);
             Edit(second, "leftOperandMainSettings", g => ((IList<SettingItem>)g.Value).OfType<SettingItemSymbol>().Single().Value = symbol);
@@ -128,5 +134,23 @@ public class AdvancedAlertScreenTests
         // the row goes, and with it the only list (the editor removes the last bracket)
         Assert.Empty(Rows(screen));
         Assert.Empty(parameters.ExpressionContainer.ExpressionLists);
+    }
+
+    // Rule: removing the first of two rows keeps the list and makes the next row the first ("IF").
+    [Fact]
+    public void Removing_the_first_of_two_condition_rows_makes_the_second_the_first()
+    {
+        Headless.InstallApplication();
+        var parameters = AlertMonitorFactory.Instance.CreateDefaultAlertMonitorParameters(AlertMonitorType.Advanced) with { Actions = [] };
+        var screen = PanelTests.Open<AdvancedAlertMonitorScreen>("AdvancedAlertScreen", new PluginParameters("PARAMETER", parameters));
+        AddRow(screen);
+        var (first, second) = (Rows(screen)[0], Rows(screen)[1]);
+
+        var editors = (List<SettingItemViewController>)Field(first, "ControllersCache", typeof(CustomExpressionItemTemplateViewController));
+        Headless.Raise(screen.Window.Browser, editors.Single(c => c.SettingItem.Name == "removeAction").ElementId + "text");
+
+        Assert.Same(second, Assert.Single(Rows(screen)));
+        Assert.True(second.IsFirst);
+        Assert.Same(second.ExpressionBuilder.Expression, Assert.Single(Assert.Single(parameters.ExpressionContainer.ExpressionLists).Expressions));
     }
 }
