@@ -22,7 +22,7 @@ namespace ForwardCurvePanel
     /// <summary>
     /// Plug-in panel with futures forward curves
     /// </summary>
-    public sealed class ForwardCurvePanel : TablePlugin
+    public sealed partial class ForwardCurvePanel : TablePlugin
     {
         private const string TABLE_GENERAL_GROUP = "1. General";
         private const string TABLE_PREMIUM_GROUP = "2. Premium/Discount";
