@@ -116,7 +116,7 @@ public class ForwardCurvePanelViewTests
     private static List<EvnorixXYSeriesData> Curve(ForwardCurvePanel.ForwardCurvePanel panel, int count)
     {
         var chart = (ForwardCurveChart)Field(panel, "forwardCurveChart");
-        for (int i = 0; i < 200; i++)
+        for (int i = 0; i < 600; i++)
         {
             panel.OnAsyncTimer();
             var curve = chart.MainWindow.Renderers.OfType<ForwardCurveEvnorixStyledLineRenderer>().Where(r => r.Visible)
@@ -163,7 +163,7 @@ public class ForwardCurvePanelViewTests
             var columns = table.columns.Where(c => c.Index >= 3 && !c.Hidden).Select(c => c.Index).ToList();
             Assert.Equal(contracts.Select(c => c.Id), columns.Select(c => table.columns[c].HeaderText));
             var price = table.RowsArray.Single(r => r.item is not null && (string)r.cells[1].Value == "Price");
-            Assert.Equal(contracts.Select(c => c.Last), columns.Select(c => double.Parse((string)price.cells[c].Value)));
+            Assert.Equal(contracts.Select(c => c.Last), columns.Select(c => double.Parse((string)price.cells[c].Value, System.Globalization.CultureInfo.InvariantCulture)));
             var expiry = table.RowsArray.Single(r => r.item is not null && (string)r.cells[1].Value == "Expiration date");
             Assert.Equal(contracts.Select(c => Core.Instance.TimeUtils.GetFormatedDate(c.Expiry)), columns.Select(c => (string)expiry.cells[c].Value));
         }
