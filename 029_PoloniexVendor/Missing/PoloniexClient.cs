@@ -12,6 +12,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using PoloniexVendor.PoloniexAPI.Clients.Core;
 using PoloniexVendor.PoloniexAPI.Models;
 using PoloniexVendor.PoloniexAPI.Utilities;
 using PoloniexVendor.Resources;
@@ -21,8 +22,7 @@ namespace PoloniexVendor.PoloniexAPI
 {
     /// <summary>
     /// The vendor's client of the exchange: the public REST commands (GET /public?command=…), the
-    /// private ones (POST /tradingApi, form body with an increasing nonce, signed with HMAC-SHA512 of
-    /// the body by the secret key in the Sign header, the API key in the Key header), and the push
+    /// private ones through the part's TradingClient (POST /tradingApi), and the push
     /// socket: one channel per pair (book snapshot "i", book changes "o", trades "t") and the
     /// signed account channel 1000 (new order "n", order change "o", own trade "t", balance "b").
     /// </summary>
@@ -45,6 +45,7 @@ namespace PoloniexVendor.PoloniexAPI
 
         private readonly string apiKey;
         private readonly string secretKey;
+        private readonly TradingClient trading;
         private long nonce = DateTime.UtcNow.Ticks;
 
         private readonly JsonSerializerSettings jsonSettings = new()
@@ -69,6 +70,7 @@ namespace PoloniexVendor.PoloniexAPI
         {
             this.apiKey = apiKey;
             this.secretKey = secretKey;
+            trading = new TradingClient(new HttpClient { BaseAddress = new Uri(RestUrl), Timeout = Http.Timeout }, apiKey, secretKey ?? string.Empty);
         }
 
         public event Action<PoloniexQuote> OnQuote;
@@ -183,17 +185,13 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexTick>> GetTradeHistory(int start, int end)
         {
-            var response = await PrivateRequest("returnTradeHistory", ("currencyPair", "all"), ("start", Int(start)), ("end", Int(end)), ("limit", "10000"));
             var result = new List<PoloniexTick>();
-            if (response is not JObject byPair)
-                return result;
-
-            foreach (var pair in byPair.Properties())
+            foreach (var pair in await trading.GetTradeHistory(start, end))
             {
-                foreach (var trade in pair.Value.ToObject<List<PoloniexTick>>(Serializer))
+                foreach (var trade in pair.Value)
                 {
-                    trade.Symbol = pair.Name;
-                    if (markets.TryGetValue(pair.Name, out var ticker))
+                    trade.Symbol = pair.Key;
+                    if (markets.TryGetValue(pair.Key, out var ticker))
                         trade.Ticker = ticker;
                     result.Add(trade);
                 }
@@ -207,16 +205,12 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexOrder>> GetAllOpenOrdersAndMargin()
         {
-            var response = await PrivateRequest("returnOpenOrders", ("currencyPair", "all"));
             var result = new List<PoloniexOrder>();
-            if (response is not JObject byPair)
-                return result;
-
-            foreach (var pair in byPair.Properties())
+            foreach (var pair in await trading.GetOpenOrders())
             {
-                foreach (var order in pair.Value.ToObject<List<PoloniexOrder>>(Serializer))
+                foreach (var order in pair.Value)
                 {
-                    order.Symbol = pair.Name;
+                    order.Symbol = pair.Key;
                     order.Status = order.StartingAmount > order.Amount ? PoloniexOrderStatus.PartiallyFilled : PoloniexOrderStatus.Open;
                     knownOrders[order.OrderId] = order;
                     result.Add(order);
@@ -231,32 +225,22 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexPosition>> GetMarginPositions()
         {
-            var response = await PrivateRequest("getMarginPosition", ("currencyPair", "all"));
-            var result = new List<PoloniexPosition>();
-            if (response is not JObject byPair)
-                return result;
-
-            foreach (var pair in byPair.Properties())
-            {
-                var position = ReadPosition(pair.Name, (JObject)pair.Value);
-                if (position == null)
-                    continue;
+            var result = await ReadPositions();
+            foreach (var position in result)
                 PositionsCache[position.Symbol] = position;
-                result.Add(position);
-            }
-
             return result;
         }
 
-        private PoloniexPosition ReadPosition(string symbol, JObject json)
+        private async Task<List<PoloniexPosition>> ReadPositions()
         {
-            var position = json.ToObject<PoloniexPosition>(Serializer);
-            if (position.Side == PoloniexOrderSide.None || position.Amount == 0)
-                return null;
-            position.Symbol = symbol;
-            if (markets.TryGetValue(symbol, out var ticker))
-                position.Ticker = ticker;
-            return position;
+            var result = (await trading.GetMarginPositions()).Where(p => p.Amount != 0).ToList();
+            foreach (var position in result)
+            {
+                if (markets.TryGetValue(position.Symbol, out var ticker))
+                    position.Ticker = ticker;
+            }
+
+            return result;
         }
 
         /// <summary>
@@ -264,8 +248,8 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexAccount>> GetAccounts()
         {
-            var fee = (await PrivateRequest("returnFeeInfo")).ToObject<낷.FeeInfo>(Serializer);
-            var summary = (await PrivateRequest("returnMarginAccountSummary")).ToObject<낷.MarginSummary>(Serializer);
+            var fee = await trading.GetFeeInfo();
+            var summary = await trading.GetMarginAccountSummary();
 
             var exchange = new PoloniexAccount(PoloniexAccountType.Spot) { Name = PoloniexResources.Exchange, FeeInfo = fee };
             var margin = new PoloniexAccount(PoloniexAccountType.Margin) { Name = PoloniexResources.Margin, FeeInfo = fee, MarginSummary = summary };
@@ -275,21 +259,20 @@ namespace PoloniexVendor.PoloniexAPI
         /// <summary>
         /// Balances by currency: available, on orders and the value in bitcoin.
         /// </summary>
-        public async Task<Dictionary<string, 낷.CurrencyBalance>> GetBalances() =>
-            (await PrivateRequest("returnCompleteBalances")).ToObject<Dictionary<string, 낷.CurrencyBalance>>(Serializer);
+        public Task<Dictionary<string, 낷.CurrencyBalance>> GetBalances() => trading.GetCompleteBalances();
 
         /// <summary>
         /// Deposits and withdrawals between start and end (Unix seconds).
         /// </summary>
         public async Task<List<낷.DepositWithdrawal>> GetDepositsWithdrawals(int start, int end)
         {
-            var response = await PrivateRequest("returnDepositsWithdrawals", ("start", Int(start)), ("end", Int(end)));
+            var response = await trading.GetDepositsWithdrawals(start, end);
             var result = new List<낷.DepositWithdrawal>();
             foreach (var (key, type) in new[] { ("deposits", PoloniexTransferType.Deposit), ("withdrawals", PoloniexTransferType.Withdrawal) })
             {
-                if (response[key] is not JArray items)
+                if (!response.TryGetValue(key, out var items))
                     continue;
-                foreach (var item in items.ToObject<List<낷.DepositWithdrawal>>(Serializer))
+                foreach (var item in items)
                 {
                     item.Type = type;
                     result.Add(item);
@@ -300,69 +283,25 @@ namespace PoloniexVendor.PoloniexAPI
         }
 
         /// <summary>
-        /// Sends an order command: buy/sell (exchange), marginBuy/marginSell, moveOrder, cancelOrder
-        /// or closeMarginPosition. An exchange refusal comes back as an unsuccessful result.
+        /// Sends an order command through the trading client: buy/sell (exchange), marginBuy/marginSell,
+        /// moveOrder, cancelOrder or closeMarginPosition. An exchange refusal comes back as an unsuccessful result.
         /// </summary>
         public async Task<PoloniexResponse> PlaceOrder(PoloniexOrderRequest order)
         {
-            string command;
-            var parameters = new List<(string, string)>();
-            switch (order.PoloniexOrderType)
+            var result = order.PoloniexOrderType switch
             {
-                case PoloniexOrderType.ExchangeBUY:
-                case PoloniexOrderType.ExchangeSELL:
-                case PoloniexOrderType.BuyMargin:
-                case PoloniexOrderType.SellMargin:
-                    command = order.PoloniexOrderType switch
-                    {
-                        PoloniexOrderType.ExchangeBUY => "buy",
-                        PoloniexOrderType.ExchangeSELL => "sell",
-                        PoloniexOrderType.BuyMargin => "marginBuy",
-                        _ => "marginSell",
-                    };
-                    parameters.Add(("currencyPair", order.Symbol));
-                    parameters.Add(("rate", Num(order.Price)));
-                    parameters.Add(("amount", Num(order.Amount)));
-                    if (!string.IsNullOrEmpty(order.TimeInForce))
-                        parameters.Add((order.TimeInForce, "1"));
-                    break;
-                case PoloniexOrderType.ModifyOrder:
-                    command = "moveOrder";
-                    parameters.Add(("orderNumber", order.OrderId.ToString(CultureInfo.InvariantCulture)));
-                    parameters.Add(("rate", Num(order.Price)));
-                    if (order.Amount > 0)
-                        parameters.Add(("amount", Num(order.Amount)));
-                    if (!string.IsNullOrEmpty(order.TimeInForce))
-                        parameters.Add((order.TimeInForce, "1"));
-                    break;
-                case PoloniexOrderType.CancelOrder:
-                    command = "cancelOrder";
-                    parameters.Add(("orderNumber", order.OrderId.ToString(CultureInfo.InvariantCulture)));
-                    break;
-                case PoloniexOrderType.ClosePosition:
-                    command = "closeMarginPosition";
-                    parameters.Add(("currencyPair", order.Symbol));
-                    break;
-                default:
-                    return PoloniexResponse.FromError($"Unsupported order type {order.PoloniexOrderType}");
-            }
+                PoloniexOrderType.ExchangeBUY => await trading.Buy(order.Symbol, order.Price, order.Amount, order.TimeInForce),
+                PoloniexOrderType.ExchangeSELL => await trading.Sell(order.Symbol, order.Price, order.Amount, order.TimeInForce),
+                PoloniexOrderType.BuyMargin => await trading.MarginBuy(order.Symbol, order.Price, order.Amount),
+                PoloniexOrderType.SellMargin => await trading.MarginSell(order.Symbol, order.Price, order.Amount),
+                PoloniexOrderType.ModifyOrder => await trading.MoveOrder(order.OrderId, order.Price, order.Amount, order.TimeInForce),
+                PoloniexOrderType.CancelOrder => await trading.CancelOrder(order.OrderId),
+                PoloniexOrderType.ClosePosition => await trading.CloseMarginPosition(order.Symbol),
+                _ => PoloniexResponse.FromError($"Unsupported order type {order.PoloniexOrderType}"),
+            };
 
-            JToken response;
-            try
+            if (result.Success && result.OrderId is long orderNumber)
             {
-                response = await PrivateRequest(command, parameters.ToArray());
-            }
-            catch (PoloniexApiException ex)
-            {
-                return PoloniexResponse.FromError(ex.Message);
-            }
-
-            var result = new PoloniexResponse { Success = true, Message = response.Value<string>("message") };
-            if (response["success"] != null && response["success"].Type == JTokenType.Integer && response.Value<int>("success") == 0)
-                return PoloniexResponse.FromError(result.Message ?? command);
-            if (response["orderNumber"] != null && long.TryParse(response.Value<string>("orderNumber"), NumberStyles.Integer, CultureInfo.InvariantCulture, out var orderNumber))
-            {
-                result.OrderId = orderNumber;
                 placedMargin[orderNumber] = order.PoloniexOrderType is PoloniexOrderType.BuyMargin or PoloniexOrderType.SellMargin
                     || (order.PoloniexOrderType == PoloniexOrderType.ModifyOrder && placedMargin.TryGetValue(order.OrderId, out var wasMargin) && wasMargin);
             }
@@ -375,7 +314,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<PoloniexOrder> GetOrderStatusById(long orderId)
         {
-            var response = await PrivateRequest("returnOrderStatus", ("orderNumber", orderId.ToString(CultureInfo.InvariantCulture)));
+            var response = await trading.GetOrderStatus(orderId);
             var result = response["result"] as JObject;
             if (response.Value<int?>("success") != 1 || result == null || result[orderId.ToString(CultureInfo.InvariantCulture)] is not JObject json)
                 throw new PoloniexApiException(result?.Value<string>("error") ?? $"Order {orderId} status is not available");
@@ -769,8 +708,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         private async Task RefreshPosition(string symbol)
         {
-            var response = await PrivateRequest("getMarginPosition", ("currencyPair", symbol));
-            var position = response is JObject json ? ReadPosition(symbol, json) : null;
+            var position = (await ReadPositions()).FirstOrDefault(p => p.Symbol == symbol);
             if (position != null)
             {
                 PositionsCache[symbol] = position;
@@ -794,18 +732,6 @@ namespace PoloniexVendor.PoloniexAPI
             using var request = new HttpRequestMessage(HttpMethod.Get, RestUrl.TrimEnd('/') + "/public?" + query);
             var response = await Send(request);
             return response.ToObject<T>(Serializer);
-        }
-
-        private async Task<JToken> PrivateRequest(string command, params (string Name, string Value)[] parameters)
-        {
-            var body = "command=" + command + "&nonce=" + NextNonce() + string.Concat(parameters.Select(p => "&" + p.Name + "=" + Uri.EscapeDataString(p.Value)));
-            using var request = new HttpRequestMessage(HttpMethod.Post, RestUrl.TrimEnd('/') + "/tradingApi")
-            {
-                Content = new StringContent(body, Encoding.UTF8, "application/x-www-form-urlencoded"),
-            };
-            request.Headers.Add("Key", apiKey);
-            request.Headers.Add("Sign", Sign(body));
-            return await Send(request);
         }
 
         private async Task<JToken> Send(HttpRequestMessage request)

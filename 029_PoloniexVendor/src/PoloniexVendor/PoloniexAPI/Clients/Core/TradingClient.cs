@@ -9,7 +9,9 @@ namespace PoloniexVendor.PoloniexAPI.Clients.Core
     using System.Text;
     using System.Threading;
     using System.Threading.Tasks;
-    using PoloniexVendor.PoloniexAPI.Utilities;
+    using global::PoloniexVendor.PoloniexAPI.Utilities;
+    using 낷;
+    using Trade = global::PoloniexVendor.PoloniexAPI.PoloniexTrade;
 
     internal class TradingClient : ApiClientBase
     {
@@ -36,6 +38,7 @@ namespace PoloniexVendor.PoloniexAPI.Clients.Core
         private const string ReturnOpenOrdersCommand = "returnOpenOrders";
         private const string ReturnTradeHistoryCommand = "returnTradeHistory";
         private const string ReturnOrderTradesCommand = "returnOrderTrades";
+        private const string ReturnOrderStatusCommand = "returnOrderStatus";
         private const string GetMarginPositionCommand = "getMarginPosition";
         private const string BuyCommand = "buy";
         private const string SellCommand = "sell";
@@ -170,6 +173,12 @@ namespace PoloniexVendor.PoloniexAPI.Clients.Core
             };
 
             ApiResponse<List<Trade>> response = await this.RequestAsync<List<Trade>>(ReturnOrderTradesCommand, parameters);
+            return this.GetBody(response);
+        }
+
+        public async Task<Newtonsoft.Json.Linq.JObject> GetOrderStatus(long orderNumber)
+        {
+            var response = await this.RequestAsync<Newtonsoft.Json.Linq.JObject>(ReturnOrderStatusCommand, new RequestParameter(OrderNumberKey, orderNumber));
             return this.GetBody(response);
         }
 
