@@ -9,7 +9,7 @@ using PoloniexVendor.PoloniexAPI.Utilities;
 namespace PoloniexVendor.PoloniexAPI.Clients.Core
 {
     /// <summary>
-    /// Base of the REST clients (TradingClient): a command with its parameters goes out through
+    /// Base of the REST clients (TradingClient, and the public client that calls it 낷낔): a command with its parameters goes out through
     /// the subclass's ProcessRequest; the reply text is read into the body or the exchange's error.
     /// </summary>
     internal abstract class ApiClientBase
@@ -39,7 +39,18 @@ namespace PoloniexVendor.PoloniexAPI.Clients.Core
 
         public bool IsAuthorized { get; protected set; }
 
-        protected abstract Task ProcessRequest(ApiRequest apiRequest);
+        /// <summary>
+        /// Sends the request and stores the reply text; a client overrides this or 낿(ApiRequest).
+        /// </summary>
+        protected virtual Task ProcessRequest(ApiRequest apiRequest) => 낿(apiRequest);
+
+        protected virtual Task 낿(ApiRequest apiRequest) => throw new NotSupportedException();
+
+        protected HttpClient 냫냞 => httpClient;
+
+        protected Task<ApiResponse<T>> 낿<T>(string command, params RequestParameter[] parameters) => RequestAsync<T>(command, parameters);
+
+        protected T 낿<T>(ApiResponse<T> response) => GetBody(response);
 
         protected async Task<ApiResponse<T>> RequestAsync<T>(string command, params RequestParameter[] parameters)
         {
@@ -75,11 +86,29 @@ namespace PoloniexVendor.PoloniexAPI.Clients.Core
         public string Endpoint;
         public List<RequestParameter> Parameters;
         public string Response;
+
+        public string 냫냟 => Endpoint;
+        public List<RequestParameter> 냫넑 => Parameters;
+        public string 냫낵 { get => Response; set => Response = value; }
     }
 
     internal sealed class ApiResponse<T>
     {
         public T Body;
         public string Error;
+    }
+}
+
+namespace 낷
+{
+    /// <summary>
+    /// The public client names a parameter's name 냫낲.
+    /// </summary>
+    internal static class RequestParameterNames
+    {
+        extension(PoloniexVendor.PoloniexAPI.Utilities.Item parameter)
+        {
+            public string 냫낲 => parameter.Name;
+        }
     }
 }

@@ -21,8 +21,8 @@ using TradingPlatform.BusinessLayer;
 namespace PoloniexVendor.PoloniexAPI
 {
     /// <summary>
-    /// The vendor's client of the exchange: the public REST commands (GET /public?command=…), the
-    /// private ones through the part's TradingClient (POST /tradingApi), and the push
+    /// The vendor's client of the exchange: the public REST commands through the part's public client
+    /// (낷.PoloniexPublicApiClient), the private ones through its TradingClient (POST /tradingApi), and the push
     /// socket: one channel per pair (book snapshot "i", book changes "o", trades "t") and the
     /// signed account channel 1000 (new order "n", order change "o", own trade "t", balance "b").
     /// </summary>
@@ -41,11 +41,10 @@ namespace PoloniexVendor.PoloniexAPI
         private const int AccountChannel = 1000;
         private const int HeartbeatChannel = 1010;
 
-        private static readonly HttpClient Http = new() { Timeout = TimeSpan.FromSeconds(30) };
-
         private readonly string apiKey;
         private readonly string secretKey;
         private readonly TradingClient trading;
+        private readonly 낷.PoloniexPublicApiClient publicApi;
         private long nonce = DateTime.UtcNow.Ticks;
 
         private readonly JsonSerializerSettings jsonSettings = new()
@@ -70,7 +69,9 @@ namespace PoloniexVendor.PoloniexAPI
         {
             this.apiKey = apiKey;
             this.secretKey = secretKey;
-            trading = new TradingClient(new HttpClient { BaseAddress = new Uri(RestUrl), Timeout = Http.Timeout }, apiKey, secretKey ?? string.Empty);
+            var http = new HttpClient { BaseAddress = new Uri(RestUrl), Timeout = TimeSpan.FromSeconds(30) };
+            trading = new TradingClient(http, apiKey, secretKey ?? string.Empty);
+            publicApi = new 낷.PoloniexPublicApiClient(http);
         }
 
         public event Action<PoloniexQuote> OnQuote;
@@ -97,9 +98,9 @@ namespace PoloniexVendor.PoloniexAPI
         public ConcurrentDictionary<string, PoloniexPosition> PositionsCache { get; } = new();
 
         /// <summary>
-        /// Duration of the last REST request.
+        /// Duration of the last private REST request.
         /// </summary>
-        public TimeSpan RoundTripTime { get; private set; }
+        public TimeSpan RoundTripTime => TimeSpan.FromSeconds((double)Interlocked.Read(ref trading.LastRequestTicks) / Stopwatch.Frequency);
 
         public bool IsConnected => socket?.State == WebSocketState.Open;
 
@@ -140,32 +141,21 @@ namespace PoloniexVendor.PoloniexAPI
             return tickers;
         }
 
-        public async Task<Dictionary<string, PoloniexTicker>> GetTickers()
-        {
-            var tickers = await PublicRequest<Dictionary<string, PoloniexTicker>>("returnTicker");
-            return PoloniexAPIUtilities.ProcessTickersResponse(tickers);
-        }
+        public Task<Dictionary<string, PoloniexTicker>> GetTickers() => publicApi.낿();
 
-        private async Task<Dictionary<string, PoloniexCurrency>> LoadCurrencies()
-        {
-            var result = await PublicRequest<Dictionary<string, PoloniexCurrency>>("returnCurrencies");
-            foreach (var pair in result)
-                pair.Value.Name = pair.Key;
-            return result;
-        }
+        private async Task<Dictionary<string, PoloniexCurrency>> LoadCurrencies() => (await publicApi.낭()).ToDictionary(c => c.Name);
 
         /// <summary>
         /// Candles of a pair; the period is in seconds, start and end are Unix seconds.
         /// </summary>
-        public Task<List<PoloniexCandle>> GetOHLCV(string symbol, int period, int start, int end) =>
-            PublicRequest<List<PoloniexCandle>>("returnChartData", ("currencyPair", symbol), ("period", Int(period)), ("start", Int(start)), ("end", Int(end)));
+        public Task<List<PoloniexCandle>> GetOHLCV(string symbol, int period, int start, int end) => publicApi.낿(symbol, period, start, end);
 
         /// <summary>
         /// Public trades of a pair between start and end (Unix seconds), newest first.
         /// </summary>
         public async Task<List<PoloniexTick>> GetTradeHistory(string symbol, int start, int end)
         {
-            var trades = await PublicRequest<List<PoloniexTick>>("returnTradeHistory", ("currencyPair", symbol), ("start", Int(start)), ("end", Int(end)));
+            var trades = await publicApi.낿(symbol, start, end);
             foreach (var trade in trades)
             {
                 trade.Symbol = symbol;
@@ -726,46 +716,10 @@ namespace PoloniexVendor.PoloniexAPI
 
         private JsonSerializer Serializer => JsonSerializer.Create(jsonSettings);
 
-        private async Task<T> PublicRequest<T>(string command, params (string Name, string Value)[] parameters)
-        {
-            var query = "command=" + command + string.Concat(parameters.Select(p => "&" + p.Name + "=" + Uri.EscapeDataString(p.Value)));
-            using var request = new HttpRequestMessage(HttpMethod.Get, RestUrl.TrimEnd('/') + "/public?" + query);
-            var response = await Send(request);
-            return response.ToObject<T>(Serializer);
-        }
-
-        private async Task<JToken> Send(HttpRequestMessage request)
-        {
-            var watch = Stopwatch.StartNew();
-            using var response = await Http.SendAsync(request, PoloniexExtensions.ConnectionCancellationToken);
-            var text = await response.Content.ReadAsStringAsync();
-            RoundTripTime = watch.Elapsed;
-
-            JToken json;
-            try
-            {
-                json = JToken.Parse(text);
-            }
-            catch (JsonReaderException)
-            {
-                throw new PoloniexApiException($"{(int)response.StatusCode} {response.ReasonPhrase}");
-            }
-
-            if (json is JObject obj && obj["error"] != null)
-                throw new PoloniexApiException(obj.Value<string>("error"));
-            if (!response.IsSuccessStatusCode)
-                throw new PoloniexApiException($"{(int)response.StatusCode} {response.ReasonPhrase}");
-            return json;
-        }
-
         private string NextNonce() => Interlocked.Increment(ref nonce).ToString(CultureInfo.InvariantCulture);
 
         private string Sign(string text) =>
             Convert.ToHexString(HMACSHA512.HashData(Encoding.UTF8.GetBytes(secretKey ?? string.Empty), Encoding.UTF8.GetBytes(text))).ToLowerInvariant();
-
-        private static string Int(int value) => value.ToString(CultureInfo.InvariantCulture);
-
-        private static string Num(double value) => value.ToString("0.########", CultureInfo.InvariantCulture);
 
         private static DateTime ParseDate(string text) =>
             DateTime.SpecifyKind(DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal), DateTimeKind.Utc);

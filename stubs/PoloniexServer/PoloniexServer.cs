@@ -1,8 +1,9 @@
-// Stands in for: the Poloniex exchange (its public REST commands GET /public?command=…, its private commands
+// Stands in for: the Poloniex exchange (its public REST commands, its private commands
 // POST /tradingApi signed with HMAC-SHA512 of the form body in the Sign header and the API key in the Key header,
 // and its push socket with one channel per pair and the signed account channel 1000). It holds currencies, pairs,
 // books, public trades, candles, balances, orders, margin positions and the account's trades, and answers only the
-// commands 029's PoloniexClient sends.
+// commands 029's clients send. The public client (낷.PoloniexPublicApiClient) takes its path, command key, commands and
+// parameter keys from its hidden table: they arrive as the markers ("{낒납}"...) and are served under them.
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.Net;
@@ -155,10 +156,14 @@ public sealed class PoloniexExchange : LocalServer
             new JArray("o", order.Number, "0.00000000", "f", null));
     }
 
+    private const string PublicPath = "/{낒넎}", CommandKey = "{낒냤}", Currencies = "{낒냬}", Tickers = "{낒납}", ChartData = "{낒낷}",
+        TradeHistory = "{낒냣}", PPair = "{냷}", PPeriod = "{낒냂}", PStart = "{낒낤}", PEnd = "{낒냭}";
+
     protected override HttpResponseData OnHttp(HttpRequestData request)
     {
-        if (request.Method == "GET" && request.Path == "/public")
-            return Public(request.QueryParameters);
+        if (request.Method == "GET" && Uri.UnescapeDataString(request.Path) == PublicPath)
+            return Public((request.Query ?? string.Empty).Split('&', StringSplitOptions.RemoveEmptyEntries).Select(p => p.Split('=', 2))
+                .ToDictionary(p => Uri.UnescapeDataString(p[0]), p => p.Length > 1 ? Uri.UnescapeDataString(p[1]) : string.Empty));
         if (request.Method == "POST" && request.Path == "/tradingApi")
             return Private(request);
         return new HttpResponseData(404, "{\"error\":\"Not found\"}");
@@ -166,18 +171,18 @@ public sealed class PoloniexExchange : LocalServer
 
     private HttpResponseData Public(IReadOnlyDictionary<string, string> query)
     {
-        var command = query.GetValueOrDefault("command");
+        var command = query.GetValueOrDefault(CommandKey);
         lock (sync)
             Commands.Add(command);
         switch (command)
         {
-            case "returnCurrencies":
+            case Currencies:
                 return Ok(new JObject(currencies.Select(c => new JProperty(c.Key, new JObject
                 {
                     ["id"] = c.Value, ["name"] = c.Key + " coin", ["txFee"] = "0.001", ["minConf"] = 1, ["depositAddress"] = null,
                     ["disabled"] = 0, ["delisted"] = 0, ["frozen"] = 0,
                 }))));
-            case "returnTicker":
+            case Tickers:
                 lock (sync)
                 {
                     return Ok(new JObject(pairs.Values.Select(p => new JProperty(p.Name, new JObject
@@ -194,10 +199,10 @@ public sealed class PoloniexExchange : LocalServer
                         ["low24hr"] = Num(p.Low),
                     }))));
                 }
-            case "returnChartData":
+            case ChartData:
             {
-                var pair = pairs[query["currencyPair"]];
-                var (start, end, period) = (long.Parse(query["start"]), long.Parse(query["end"]), int.Parse(query["period"]));
+                var pair = pairs[query[PPair]];
+                var (start, end, period) = (long.Parse(query[PStart]), long.Parse(query[PEnd]), int.Parse(query[PPeriod]));
                 lock (sync)
                 {
                     return Ok(new JArray(pair.Candles
@@ -209,10 +214,10 @@ public sealed class PoloniexExchange : LocalServer
                         })));
                 }
             }
-            case "returnTradeHistory":
+            case TradeHistory:
             {
-                var pair = pairs[query["currencyPair"]];
-                var (start, end) = (long.Parse(query["start"]), long.Parse(query["end"]));
+                var pair = pairs[query[PPair]];
+                var (start, end) = (long.Parse(query[PStart]), long.Parse(query[PEnd]));
                 lock (sync)
                 {
                     // newest first, as the exchange answers
