@@ -35,3 +35,7 @@ global using 낷냙 = 낷.Orderbook;
 global using 낷낼 = 낷.ChartDataEntry;
 global using 낷냑 = PoloniexVendor.PoloniexAPI.PoloniexTrade;
 global using 낷넇 = 낷.OrderbookConverter;
+global using PoloniexSubscriptionType = PoloniexVendor.PoloniexSubscribeType;
+global using PoloniexLevel1 = PoloniexVendor.PoloniexAPI.PoloniexQuote;
+global using PoloniexOrderBook = PoloniexVendor.PoloniexAPI.PoloniexOrderBookUpdate;
+global using PoloniexCommand = PoloniexVendor.PoloniexAPI.Utilities.PoloniexPushBase;

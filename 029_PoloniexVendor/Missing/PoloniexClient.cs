@@ -12,6 +12,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using PoloniexVendor.PoloniexAPI.Classes;
 using PoloniexVendor.PoloniexAPI.Clients.Core;
 using PoloniexVendor.PoloniexAPI.Models;
 using PoloniexVendor.PoloniexAPI.Utilities;
@@ -22,8 +23,8 @@ namespace PoloniexVendor.PoloniexAPI
 {
     /// <summary>
     /// The vendor's client of the exchange: the public REST commands through the part's public client
-    /// (낷.PoloniexPublicApiClient), the private ones through its TradingClient (POST /tradingApi), and the push
-    /// socket: one channel per pair (book snapshot "i", book changes "o", trades "t") and the
+    /// (낷.PoloniexPublicApiClient), the private ones through its TradingClient (POST /tradingApi), the pairs'
+    /// push channels through its PoloniexWebSocketClient, and a push socket of its own for the
     /// signed account channel 1000 (new order "n", order change "o", own trade "t", balance "b").
     /// </summary>
     internal sealed class PoloniexClient
@@ -34,9 +35,13 @@ namespace PoloniexVendor.PoloniexAPI
         public static string RestUrl = PoloniexAPIUtilities.POLONIEX_URL;
 
         /// <summary>
-        /// Address of the push socket.
+        /// Address of the push sockets.
         /// </summary>
-        public static string WebSocketUrl = "wss://api2.poloniex.com";
+        public static string WebSocketUrl
+        {
+            get => PoloniexWebSocketClient.ConnectUrl;
+            set => PoloniexWebSocketClient.ConnectUrl = value;
+        }
 
         private const int AccountChannel = 1000;
         private const int HeartbeatChannel = 1010;
@@ -55,7 +60,7 @@ namespace PoloniexVendor.PoloniexAPI
 
         private readonly ConcurrentDictionary<string, PoloniexTicker> markets = new();
         private readonly ConcurrentDictionary<int, string> pairById = new();
-        private readonly ConcurrentDictionary<string, PoloniexQuoteLevelII> books = new();
+        private readonly PoloniexWebSocketClient market = new();
         private readonly ConcurrentDictionary<long, PoloniexOrder> knownOrders = new();
         private readonly ConcurrentDictionary<long, bool> placedMargin = new();
         private Dictionary<string, PoloniexCurrency> currencies;
@@ -72,6 +77,23 @@ namespace PoloniexVendor.PoloniexAPI
             var http = new HttpClient { BaseAddress = new Uri(RestUrl), Timeout = TimeSpan.FromSeconds(30) };
             trading = new TradingClient(http, apiKey, secretKey ?? string.Empty);
             publicApi = new 낷.PoloniexPublicApiClient(http);
+            market.NewLevel1 += quote => OnQuote?.Invoke(quote);
+            market.NewOrderBook += book => OnQuoteLevel2?.Invoke(book);
+            market.NewTrade += trade => OnLast?.Invoke(new PoloniexLast
+            {
+                Id = trade.TradeId.ToString(CultureInfo.InvariantCulture),
+                Symbol = trade.Symbol,
+                Side = trade.Side,
+                Price = trade.Price,
+                Size = trade.Amount,
+                DateTime = trade.Date,
+            });
+            market.ErrorOccurred += ex => OnError?.Invoke(ex);
+            market.Disconnected += () =>
+            {
+                if (!stopped)
+                    _ = Task.Run(ReconnectMarket);
+            };
         }
 
         public event Action<PoloniexQuote> OnQuote;
@@ -90,7 +112,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// <summary>
         /// The pairs subscribed per subscription type.
         /// </summary>
-        public PoloniexSubscriptionCache SubscriptionCache { get; } = new();
+        public PoloniexSubscriptionCache SubscriptionCache => market.SubscriptionCache;
 
         /// <summary>
         /// Open margin positions by position id (the pair).
@@ -102,7 +124,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public TimeSpan RoundTripTime => TimeSpan.FromSeconds((double)Interlocked.Read(ref trading.LastRequestTicks) / Stopwatch.Frequency);
 
-        public bool IsConnected => socket?.State == WebSocketState.Open;
+        public bool IsConnected => market.IsConnected && (string.IsNullOrEmpty(apiKey) || socket?.State == WebSocketState.Open);
 
         /// <summary>
         /// Currencies by name, read once from the exchange.
@@ -328,18 +350,19 @@ namespace PoloniexVendor.PoloniexAPI
         #region Push socket
 
         /// <summary>
-        /// Opens the push socket, signs in to the account channel and subscribes the pairs already
-        /// asked for.
+        /// Opens the pairs' push socket and, with keys, the account socket signed in to the account channel.
         /// </summary>
         public void Connect()
         {
             stopped = false;
+            ConnectMarket();
             OpenSocket().GetAwaiter().GetResult();
         }
 
         public void Disconnect()
         {
             stopped = true;
+            market.Disconnect();
             socketStop?.Cancel();
             try
             {
@@ -353,83 +376,103 @@ namespace PoloniexVendor.PoloniexAPI
 
             socket?.Dispose();
             socket = null;
-            books.Clear();
         }
 
         public void Subscribe(PoloniexTicker ticker, PoloniexSubscribeType type)
         {
-            var hadChannel = NeedsChannel(ticker.PoloniexSymbol);
-            SubscriptionCache.AddSubscription(ticker, type);
             markets.TryAdd(ticker.PoloniexSymbol, ticker);
             pairById.TryAdd(ticker.Id, ticker.PoloniexSymbol);
-
-            if (!hadChannel && NeedsChannel(ticker.PoloniexSymbol))
-            {
-                Send(new JObject { ["command"] = "subscribe", ["channel"] = ticker.PoloniexSymbol });
-            }
-            else if (type == PoloniexSubscribeType.Level2 && books.TryGetValue(ticker.PoloniexSymbol, out var book))
-            {
-                // A new book user gets the book held already.
-                OnQuoteLevel2?.Invoke(book.Clone());
-            }
+            market.Subscribe(ticker, type);
         }
 
-        public void Unsubscribe(PoloniexTicker ticker, PoloniexSubscribeType type)
-        {
-            var hadChannel = NeedsChannel(ticker.PoloniexSymbol);
-            SubscriptionCache.RemoveSubscription(ticker, type);
-            if (hadChannel && !NeedsChannel(ticker.PoloniexSymbol))
-            {
-                Send(new JObject { ["command"] = "unsubscribe", ["channel"] = ticker.PoloniexSymbol });
-                books.TryRemove(ticker.PoloniexSymbol, out _);
-            }
-        }
+        public void Unsubscribe(PoloniexTicker ticker, PoloniexSubscribeType type) => market.Unsubscribe(ticker, type);
 
         /// <summary>
         /// Best bid and ask of a pair whose book is held.
         /// </summary>
-        public bool TryGetQuoteLevel2(PoloniexTicker ticker, out PoloniexQuote quote)
+        public bool TryGetQuoteLevel2(PoloniexTicker ticker, out PoloniexQuote quote) => market.TryGetLastLevel1(ticker, out quote) && quote != null;
+
+        /// <summary>
+        /// Opens the pairs' socket and waits until it is open.
+        /// </summary>
+        private void ConnectMarket()
         {
-            quote = null;
-            if (!books.TryGetValue(ticker.PoloniexSymbol, out var book))
-                return false;
-            lock (book)
+            using var done = new ManualResetEventSlim();
+            Action opened = done.Set;
+            Exception error = null;
+            Action<Exception> failed = ex =>
             {
-                if (book.Asks == null || book.Bids == null || book.Asks.Count == 0 || book.Bids.Count == 0)
-                    return false;
-                quote = book.ToQuote();
+                error = ex;
+                done.Set();
+            };
+            market.Connected += opened;
+            market.ErrorOccurred += failed;
+            try
+            {
+                market.Connect();
+                done.Wait(TimeSpan.FromSeconds(30));
+            }
+            finally
+            {
+                market.Connected -= opened;
+                market.ErrorOccurred -= failed;
             }
 
-            return true;
+            if (!market.IsConnected)
+                throw new PoloniexApiException("The push socket did not open: " + error?.Message);
         }
 
-        private bool NeedsChannel(string symbol) =>
-            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) ||
-            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2) ||
-            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Trades);
+        /// <summary>
+        /// The pairs' socket went away without Disconnect: open it again and subscribe the pairs again.
+        /// </summary>
+        private async Task ReconnectMarket()
+        {
+            OnDisconnectSockets?.Invoke();
+            var subscriptions = SubscriptionCache.CacheTickerByType.ToDictionary(p => p.Key, p => p.Value.ToList());
+            while (!stopped)
+            {
+                try
+                {
+                    await Task.Delay(1000);
+                    if (stopped)
+                        return;
+                    market.Disconnect();
+                    ConnectMarket();
+                    foreach (var pair in subscriptions)
+                        foreach (var ticker in pair.Value)
+                            market.Subscribe(ticker, pair.Key);
+                    OnConnectSockets?.Invoke();
+                    return;
+                }
+                catch (Exception ex)
+                {
+                    OnError?.Invoke(ex);
+                }
+            }
+        }
 
         private async Task OpenSocket()
         {
+            if (string.IsNullOrEmpty(apiKey))
+            {
+                OnConnectSockets?.Invoke();
+                return;
+            }
+
             socketStop = new CancellationTokenSource();
             var ws = new ClientWebSocket();
             await ws.ConnectAsync(new Uri(WebSocketUrl), socketStop.Token);
             socket = ws;
 
-            if (!string.IsNullOrEmpty(apiKey))
+            var payload = "nonce=" + NextNonce();
+            Send(new JObject
             {
-                var payload = "nonce=" + NextNonce();
-                Send(new JObject
-                {
-                    ["command"] = "subscribe",
-                    ["channel"] = AccountChannel,
-                    ["key"] = apiKey,
-                    ["payload"] = payload,
-                    ["sign"] = Sign(payload),
-                });
-            }
-
-            foreach (var ticker in SubscriptionCache.AllTickers().Where(t => NeedsChannel(t.PoloniexSymbol)))
-                Send(new JObject { ["command"] = "subscribe", ["channel"] = ticker.PoloniexSymbol });
+                ["command"] = "subscribe",
+                ["channel"] = AccountChannel,
+                ["key"] = apiKey,
+                ["payload"] = payload,
+                ["sign"] = Sign(payload),
+            });
 
             var stop = socketStop;
             _ = Task.Run(() => ReceiveLoop(ws, stop));
@@ -495,7 +538,6 @@ namespace PoloniexVendor.PoloniexAPI
                 return;
 
             OnDisconnectSockets?.Invoke();
-            books.Clear();
             // The socket went away without Disconnect: open it again.
             while (!stopped)
             {
@@ -522,92 +564,10 @@ namespace PoloniexVendor.PoloniexAPI
             if (channel == HeartbeatChannel || message.Count < 3 || message[2] is not JArray updates)
                 return;
 
-            if (channel == AccountChannel)
-            {
-                foreach (var update in updates.OfType<JArray>())
-                    await ProcessAccountUpdate(update);
+            if (channel != AccountChannel)
                 return;
-            }
-
             foreach (var update in updates.OfType<JArray>())
-                ProcessPairUpdate(channel, update);
-        }
-
-        private void ProcessPairUpdate(int channel, JArray update)
-        {
-            var now = Core.Instance.TimeUtils.DateTimeUtcNow;
-            switch (update[0].Value<string>())
-            {
-                case "i":
-                {
-                    var data = (JObject)update[1];
-                    var symbol = data.Value<string>("currencyPair");
-                    pairById[channel] = symbol;
-                    var book = new PoloniexQuoteLevelII
-                    {
-                        Symbol = symbol,
-                        DateTime = now,
-                        Asks = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][0]),
-                        Bids = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][1]),
-                    };
-                    books[symbol] = book;
-                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2))
-                        OnQuoteLevel2?.Invoke(book.Clone());
-                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) && TryGetQuoteLevel2(markets.GetValueOrDefault(symbol) ?? new PoloniexTicker { PoloniexSymbol = symbol }, out var first))
-                        OnQuote?.Invoke(first);
-                    break;
-                }
-                case "o":
-                {
-                    if (!pairById.TryGetValue(channel, out var symbol))
-                        return;
-                    var change = new PoloniexQuoteLevelII
-                    {
-                        Symbol = symbol,
-                        DateTime = now,
-                        Side = update[1].Value<int>() == 1 ? PoloniexOrderSide.Bid : PoloniexOrderSide.Sell,
-                        Price = update[2].Value<double>(),
-                        Size = update[3].Value<double>(),
-                    };
-                    var topChanged = false;
-                    if (books.TryGetValue(symbol, out var book))
-                    {
-                        lock (book)
-                        {
-                            try
-                            {
-                                topChanged = book.ApplyUpdate(change);
-                            }
-                            catch (InvalidOperationException)
-                            {
-                                // a side was or became empty
-                                topChanged = true;
-                            }
-                        }
-                    }
-
-                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2))
-                        OnQuoteLevel2?.Invoke(change);
-                    if (topChanged && SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) && TryGetQuoteLevel2(markets.GetValueOrDefault(symbol) ?? new PoloniexTicker { PoloniexSymbol = symbol }, out var quote))
-                        OnQuote?.Invoke(quote);
-                    break;
-                }
-                case "t":
-                {
-                    if (!pairById.TryGetValue(channel, out var symbol) || !SubscriptionCache.Has(symbol, PoloniexSubscribeType.Trades))
-                        return;
-                    OnLast?.Invoke(new PoloniexLast
-                    {
-                        Id = update[1].Value<string>(),
-                        Symbol = symbol,
-                        Side = update[2].Value<int>() == 1 ? PoloniexOrderSide.Buy : PoloniexOrderSide.Sell,
-                        Price = update[3].Value<double>(),
-                        Size = update[4].Value<double>(),
-                        DateTime = DateTimeOffset.FromUnixTimeSeconds(update[5].Value<long>()).UtcDateTime,
-                    });
-                    break;
-                }
-            }
+                await ProcessAccountUpdate(update);
         }
 
         private async Task ProcessAccountUpdate(JArray update)

@@ -46,6 +46,15 @@ namespace PoloniexVendor.PoloniexAPI
             }
         }
 
+        public void Clear()
+        {
+            lock (sync)
+            {
+                foreach (var list in CacheTickerByType.Values)
+                    list.Clear();
+            }
+        }
+
         public bool Has(string poloniexSymbol, PoloniexSubscribeType type)
         {
             lock (sync)

@@ -10,6 +10,16 @@ namespace a
 
         internal static string 넂() => "{넂}";
 
+        internal static string 내() => "{내}";
+
+        internal static string 낯() => "{낯}";
+
+        internal static string 낹() => "{낹}";
+
+        internal static string 낪() => "{낪}";
+
+        internal static string 낱() => "{낱}";
+
         internal static string 낒납() => "{낒납}";
 
         internal static string 냄() => "{냄}";

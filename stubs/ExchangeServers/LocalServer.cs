@@ -153,6 +153,11 @@ public class LocalServer : IDisposable
 
     protected virtual void OnConnected(WebSocketSession session) { }
 
+    /// <summary>
+    /// The subprotocol a server answers to the one a client asks for; none by default.
+    /// </summary>
+    protected virtual string SubProtocol(string requested) => null;
+
     protected virtual void OnMessage(WebSocketSession session, string text) { }
 
     private async Task AcceptLoop()
@@ -192,8 +197,10 @@ public class LocalServer : IDisposable
             if (headers.TryGetValue("upgrade", out var upgrade) && upgrade.Equals("websocket", StringComparison.OrdinalIgnoreCase))
             {
                 var accept = Convert.ToBase64String(SHA1.HashData(Encoding.ASCII.GetBytes(headers["sec-websocket-key"] + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")));
-                var handshake = "HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\nSec-WebSocket-Accept: " + accept + "\r\n\r\n";
-                stream.Write(Encoding.ASCII.GetBytes(handshake));
+                var protocol = headers.TryGetValue("sec-websocket-protocol", out var requested) ? SubProtocol(requested) : null;
+                var handshake = "HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\nSec-WebSocket-Accept: " + accept +
+                    (protocol == null ? string.Empty : "\r\nSec-WebSocket-Protocol: " + protocol) + "\r\n\r\n";
+                stream.Write(Encoding.UTF8.GetBytes(handshake));
 
                 var socket = WebSocket.CreateFromStream(stream, new WebSocketCreationOptions { IsServer = true, KeepAliveInterval = TimeSpan.Zero });
                 var session = new WebSocketSession(socket, client, path);
@@ -268,7 +275,7 @@ public class LocalServer : IDisposable
                 break;
         }
 
-        var lines = Encoding.ASCII.GetString(bytes.ToArray()).Split("\r\n", StringSplitOptions.RemoveEmptyEntries);
+        var lines = Encoding.UTF8.GetString(bytes.ToArray()).Split("\r\n", StringSplitOptions.RemoveEmptyEntries);
         var first = lines[0].Split(' ');
         var headers = new Dictionary<string, string>();
         foreach (var line in lines.Skip(1))

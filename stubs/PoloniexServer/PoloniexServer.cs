@@ -351,6 +351,9 @@ public sealed class PoloniexExchange : LocalServer
         }
     }
 
+    // The push client asks for its subprotocol from its hidden table (a marker); the server takes it.
+    protected override string SubProtocol(string requested) => requested;
+
     protected override void OnMessage(WebSocketSession session, string text)
     {
         var command = JObject.Parse(text);

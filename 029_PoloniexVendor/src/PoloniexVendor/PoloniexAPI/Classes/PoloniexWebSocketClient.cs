@@ -43,6 +43,11 @@ namespace PoloniexVendor.PoloniexAPI.Classes
 
         private const string WebSocketUrl = "wss://api2.poloniex.com";
 
+        /// <summary>
+        /// Address the socket opens; a setting points it at another server.
+        /// </summary>
+        internal static string ConnectUrl = global::a.aw.내();
+
         public event Action Connected;
 
         public event Action<Exception> ErrorOccurred;
@@ -91,7 +96,7 @@ namespace PoloniexVendor.PoloniexAPI.Classes
 
         public void Connect()
         {
-            webSocket = new WebSocket(global::a.aw.내(), global::a.aw.낯(), null, null, global::a.aw.낯(), global::a.aw.낯(), WebSocketVersion.None, null, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls12);
+            webSocket = new WebSocket(ConnectUrl, global::a.aw.낯(), null, null, global::a.aw.낯(), global::a.aw.낯(), WebSocketVersion.None, null, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls12);
             webSocket.Opened += WebSocket_Opened;
             webSocket.MessageReceived += WebSocket_MessageReceived;
             webSocket.Error += WebSocket_Error;
