@@ -55,22 +55,10 @@ namespace PoloniexVendor.PoloniexAPI
             }
         }
 
-        public bool Has(string poloniexSymbol, PoloniexSubscribeType type)
-        {
-            lock (sync)
-                return CacheTickerByType[type].Any(t => t.PoloniexSymbol == poloniexSymbol);
-        }
-
         public bool IsSubscribed(string poloniexSymbol)
         {
             lock (sync)
                 return CacheTickerByType.Values.Any(list => list.Any(t => t.PoloniexSymbol == poloniexSymbol));
-        }
-
-        public List<PoloniexTicker> AllTickers()
-        {
-            lock (sync)
-                return CacheTickerByType.Values.SelectMany(l => l).GroupBy(t => t.PoloniexSymbol).Select(g => g.First()).ToList();
         }
     }
 }

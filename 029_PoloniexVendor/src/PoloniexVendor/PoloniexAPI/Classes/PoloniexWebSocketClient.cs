@@ -110,9 +110,8 @@ namespace PoloniexVendor.PoloniexAPI.Classes
         /// </summary>
         private void Reconnect()
         {
-            // This is read before Disconnect, which clears SubscriptionCache, so the loop below
-            // depends on what this reference still holds after the clear.
-            var cacheTickerByType = SubscriptionCache.CacheTickerByType;
+            // Copied before Disconnect, which clears SubscriptionCache.
+            var cacheTickerByType = System.Linq.Enumerable.ToDictionary(SubscriptionCache.CacheTickerByType, p => p.Key, p => new List<PoloniexTicker>(p.Value));
             Disconnect();
             Connect();
             // Each Subscribe call adds the entry back to SubscriptionCache and rebuilds the
