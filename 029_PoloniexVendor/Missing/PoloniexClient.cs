@@ -12,6 +12,8 @@ using System.Threading;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using PoloniexVendor.PoloniexAPI.Classes;
+using PoloniexVendor.PoloniexAPI.Clients.Core;
 using PoloniexVendor.PoloniexAPI.Models;
 using PoloniexVendor.PoloniexAPI.Utilities;
 using PoloniexVendor.Resources;
@@ -20,10 +22,9 @@ using TradingPlatform.BusinessLayer;
 namespace PoloniexVendor.PoloniexAPI
 {
     /// <summary>
-    /// The vendor's client of the exchange: the public REST commands (GET /public?command=…), the
-    /// private ones (POST /tradingApi, form body with an increasing nonce, signed with HMAC-SHA512 of
-    /// the body by the secret key in the Sign header, the API key in the Key header), and the push
-    /// socket: one channel per pair (book snapshot "i", book changes "o", trades "t") and the
+    /// The vendor's client of the exchange: the public REST commands through the part's public client
+    /// (낷.PoloniexPublicApiClient), the private ones through its TradingClient (POST /tradingApi), the pairs'
+    /// push channels through its PoloniexWebSocketClient, and a push socket of its own for the
     /// signed account channel 1000 (new order "n", order change "o", own trade "t", balance "b").
     /// </summary>
     internal sealed class PoloniexClient
@@ -34,17 +35,21 @@ namespace PoloniexVendor.PoloniexAPI
         public static string RestUrl = PoloniexAPIUtilities.POLONIEX_URL;
 
         /// <summary>
-        /// Address of the push socket.
+        /// Address of the push sockets.
         /// </summary>
-        public static string WebSocketUrl = "wss://api2.poloniex.com";
+        public static string WebSocketUrl
+        {
+            get => PoloniexWebSocketClient.ConnectUrl;
+            set => PoloniexWebSocketClient.ConnectUrl = value;
+        }
 
         private const int AccountChannel = 1000;
         private const int HeartbeatChannel = 1010;
 
-        private static readonly HttpClient Http = new() { Timeout = TimeSpan.FromSeconds(30) };
-
         private readonly string apiKey;
         private readonly string secretKey;
+        private readonly TradingClient trading;
+        private readonly 낷.PoloniexPublicApiClient publicApi;
         private long nonce = DateTime.UtcNow.Ticks;
 
         private readonly JsonSerializerSettings jsonSettings = new()
@@ -55,7 +60,7 @@ namespace PoloniexVendor.PoloniexAPI
 
         private readonly ConcurrentDictionary<string, PoloniexTicker> markets = new();
         private readonly ConcurrentDictionary<int, string> pairById = new();
-        private readonly ConcurrentDictionary<string, PoloniexQuoteLevelII> books = new();
+        private readonly PoloniexWebSocketClient market = new();
         private readonly ConcurrentDictionary<long, PoloniexOrder> knownOrders = new();
         private readonly ConcurrentDictionary<long, bool> placedMargin = new();
         private Dictionary<string, PoloniexCurrency> currencies;
@@ -69,6 +74,26 @@ namespace PoloniexVendor.PoloniexAPI
         {
             this.apiKey = apiKey;
             this.secretKey = secretKey;
+            var http = new HttpClient { BaseAddress = new Uri(RestUrl), Timeout = TimeSpan.FromSeconds(30) };
+            trading = new TradingClient(http, apiKey, secretKey ?? string.Empty);
+            publicApi = new 낷.PoloniexPublicApiClient(http);
+            market.NewLevel1 += quote => OnQuote?.Invoke(quote);
+            market.NewOrderBook += book => OnQuoteLevel2?.Invoke(book);
+            market.NewTrade += trade => OnLast?.Invoke(new PoloniexLast
+            {
+                Id = trade.TradeId.ToString(CultureInfo.InvariantCulture),
+                Symbol = trade.Symbol,
+                Side = trade.Side,
+                Price = trade.Price,
+                Size = trade.Amount,
+                DateTime = trade.Date,
+            });
+            market.ErrorOccurred += ex => OnError?.Invoke(ex);
+            market.Disconnected += () =>
+            {
+                if (!stopped)
+                    _ = Task.Run(ReconnectMarket);
+            };
         }
 
         public event Action<PoloniexQuote> OnQuote;
@@ -87,7 +112,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// <summary>
         /// The pairs subscribed per subscription type.
         /// </summary>
-        public PoloniexSubscriptionCache SubscriptionCache { get; } = new();
+        public PoloniexSubscriptionCache SubscriptionCache => market.SubscriptionCache;
 
         /// <summary>
         /// Open margin positions by position id (the pair).
@@ -95,11 +120,11 @@ namespace PoloniexVendor.PoloniexAPI
         public ConcurrentDictionary<string, PoloniexPosition> PositionsCache { get; } = new();
 
         /// <summary>
-        /// Duration of the last REST request.
+        /// Duration of the last private REST request.
         /// </summary>
-        public TimeSpan RoundTripTime { get; private set; }
+        public TimeSpan RoundTripTime => TimeSpan.FromSeconds((double)Interlocked.Read(ref trading.LastRequestTicks) / Stopwatch.Frequency);
 
-        public bool IsConnected => socket?.State == WebSocketState.Open;
+        public bool IsConnected => market.IsConnected && (string.IsNullOrEmpty(apiKey) || socket?.State == WebSocketState.Open);
 
         /// <summary>
         /// Currencies by name, read once from the exchange.
@@ -138,32 +163,21 @@ namespace PoloniexVendor.PoloniexAPI
             return tickers;
         }
 
-        public async Task<Dictionary<string, PoloniexTicker>> GetTickers()
-        {
-            var tickers = await PublicRequest<Dictionary<string, PoloniexTicker>>("returnTicker");
-            return PoloniexAPIUtilities.ProcessTickersResponse(tickers);
-        }
+        public Task<Dictionary<string, PoloniexTicker>> GetTickers() => publicApi.낿();
 
-        private async Task<Dictionary<string, PoloniexCurrency>> LoadCurrencies()
-        {
-            var result = await PublicRequest<Dictionary<string, PoloniexCurrency>>("returnCurrencies");
-            foreach (var pair in result)
-                pair.Value.Name = pair.Key;
-            return result;
-        }
+        private async Task<Dictionary<string, PoloniexCurrency>> LoadCurrencies() => (await publicApi.낭()).ToDictionary(c => c.Name);
 
         /// <summary>
         /// Candles of a pair; the period is in seconds, start and end are Unix seconds.
         /// </summary>
-        public Task<List<PoloniexCandle>> GetOHLCV(string symbol, int period, int start, int end) =>
-            PublicRequest<List<PoloniexCandle>>("returnChartData", ("currencyPair", symbol), ("period", Int(period)), ("start", Int(start)), ("end", Int(end)));
+        public Task<List<PoloniexCandle>> GetOHLCV(string symbol, int period, int start, int end) => publicApi.낿(symbol, period, start, end);
 
         /// <summary>
         /// Public trades of a pair between start and end (Unix seconds), newest first.
         /// </summary>
         public async Task<List<PoloniexTick>> GetTradeHistory(string symbol, int start, int end)
         {
-            var trades = await PublicRequest<List<PoloniexTick>>("returnTradeHistory", ("currencyPair", symbol), ("start", Int(start)), ("end", Int(end)));
+            var trades = await publicApi.낿(symbol, start, end);
             foreach (var trade in trades)
             {
                 trade.Symbol = symbol;
@@ -183,17 +197,13 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexTick>> GetTradeHistory(int start, int end)
         {
-            var response = await PrivateRequest("returnTradeHistory", ("currencyPair", "all"), ("start", Int(start)), ("end", Int(end)), ("limit", "10000"));
             var result = new List<PoloniexTick>();
-            if (response is not JObject byPair)
-                return result;
-
-            foreach (var pair in byPair.Properties())
+            foreach (var pair in await trading.GetTradeHistory(start, end))
             {
-                foreach (var trade in pair.Value.ToObject<List<PoloniexTick>>(Serializer))
+                foreach (var trade in pair.Value)
                 {
-                    trade.Symbol = pair.Name;
-                    if (markets.TryGetValue(pair.Name, out var ticker))
+                    trade.Symbol = pair.Key;
+                    if (markets.TryGetValue(pair.Key, out var ticker))
                         trade.Ticker = ticker;
                     result.Add(trade);
                 }
@@ -207,16 +217,12 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexOrder>> GetAllOpenOrdersAndMargin()
         {
-            var response = await PrivateRequest("returnOpenOrders", ("currencyPair", "all"));
             var result = new List<PoloniexOrder>();
-            if (response is not JObject byPair)
-                return result;
-
-            foreach (var pair in byPair.Properties())
+            foreach (var pair in await trading.GetOpenOrders())
             {
-                foreach (var order in pair.Value.ToObject<List<PoloniexOrder>>(Serializer))
+                foreach (var order in pair.Value)
                 {
-                    order.Symbol = pair.Name;
+                    order.Symbol = pair.Key;
                     order.Status = order.StartingAmount > order.Amount ? PoloniexOrderStatus.PartiallyFilled : PoloniexOrderStatus.Open;
                     knownOrders[order.OrderId] = order;
                     result.Add(order);
@@ -231,32 +237,22 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexPosition>> GetMarginPositions()
         {
-            var response = await PrivateRequest("getMarginPosition", ("currencyPair", "all"));
-            var result = new List<PoloniexPosition>();
-            if (response is not JObject byPair)
-                return result;
-
-            foreach (var pair in byPair.Properties())
-            {
-                var position = ReadPosition(pair.Name, (JObject)pair.Value);
-                if (position == null)
-                    continue;
+            var result = await ReadPositions();
+            foreach (var position in result)
                 PositionsCache[position.Symbol] = position;
-                result.Add(position);
-            }
-
             return result;
         }
 
-        private PoloniexPosition ReadPosition(string symbol, JObject json)
+        private async Task<List<PoloniexPosition>> ReadPositions()
         {
-            var position = json.ToObject<PoloniexPosition>(Serializer);
-            if (position.Side == PoloniexOrderSide.None || position.Amount == 0)
-                return null;
-            position.Symbol = symbol;
-            if (markets.TryGetValue(symbol, out var ticker))
-                position.Ticker = ticker;
-            return position;
+            var result = (await trading.GetMarginPositions()).Where(p => p.Amount != 0).ToList();
+            foreach (var position in result)
+            {
+                if (markets.TryGetValue(position.Symbol, out var ticker))
+                    position.Ticker = ticker;
+            }
+
+            return result;
         }
 
         /// <summary>
@@ -264,8 +260,8 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<List<PoloniexAccount>> GetAccounts()
         {
-            var fee = (await PrivateRequest("returnFeeInfo")).ToObject<낷.FeeInfo>(Serializer);
-            var summary = (await PrivateRequest("returnMarginAccountSummary")).ToObject<낷.MarginSummary>(Serializer);
+            var fee = await trading.GetFeeInfo();
+            var summary = await trading.GetMarginAccountSummary();
 
             var exchange = new PoloniexAccount(PoloniexAccountType.Spot) { Name = PoloniexResources.Exchange, FeeInfo = fee };
             var margin = new PoloniexAccount(PoloniexAccountType.Margin) { Name = PoloniexResources.Margin, FeeInfo = fee, MarginSummary = summary };
@@ -275,21 +271,20 @@ namespace PoloniexVendor.PoloniexAPI
         /// <summary>
         /// Balances by currency: available, on orders and the value in bitcoin.
         /// </summary>
-        public async Task<Dictionary<string, 낷.CurrencyBalance>> GetBalances() =>
-            (await PrivateRequest("returnCompleteBalances")).ToObject<Dictionary<string, 낷.CurrencyBalance>>(Serializer);
+        public Task<Dictionary<string, 낷.CurrencyBalance>> GetBalances() => trading.GetCompleteBalances();
 
         /// <summary>
         /// Deposits and withdrawals between start and end (Unix seconds).
         /// </summary>
         public async Task<List<낷.DepositWithdrawal>> GetDepositsWithdrawals(int start, int end)
         {
-            var response = await PrivateRequest("returnDepositsWithdrawals", ("start", Int(start)), ("end", Int(end)));
+            var response = await trading.GetDepositsWithdrawals(start, end);
             var result = new List<낷.DepositWithdrawal>();
             foreach (var (key, type) in new[] { ("deposits", PoloniexTransferType.Deposit), ("withdrawals", PoloniexTransferType.Withdrawal) })
             {
-                if (response[key] is not JArray items)
+                if (!response.TryGetValue(key, out var items))
                     continue;
-                foreach (var item in items.ToObject<List<낷.DepositWithdrawal>>(Serializer))
+                foreach (var item in items)
                 {
                     item.Type = type;
                     result.Add(item);
@@ -300,69 +295,25 @@ namespace PoloniexVendor.PoloniexAPI
         }
 
         /// <summary>
-        /// Sends an order command: buy/sell (exchange), marginBuy/marginSell, moveOrder, cancelOrder
-        /// or closeMarginPosition. An exchange refusal comes back as an unsuccessful result.
+        /// Sends an order command through the trading client: buy/sell (exchange), marginBuy/marginSell,
+        /// moveOrder, cancelOrder or closeMarginPosition. An exchange refusal comes back as an unsuccessful result.
         /// </summary>
         public async Task<PoloniexResponse> PlaceOrder(PoloniexOrderRequest order)
         {
-            string command;
-            var parameters = new List<(string, string)>();
-            switch (order.PoloniexOrderType)
+            var result = order.PoloniexOrderType switch
             {
-                case PoloniexOrderType.ExchangeBUY:
-                case PoloniexOrderType.ExchangeSELL:
-                case PoloniexOrderType.BuyMargin:
-                case PoloniexOrderType.SellMargin:
-                    command = order.PoloniexOrderType switch
-                    {
-                        PoloniexOrderType.ExchangeBUY => "buy",
-                        PoloniexOrderType.ExchangeSELL => "sell",
-                        PoloniexOrderType.BuyMargin => "marginBuy",
-                        _ => "marginSell",
-                    };
-                    parameters.Add(("currencyPair", order.Symbol));
-                    parameters.Add(("rate", Num(order.Price)));
-                    parameters.Add(("amount", Num(order.Amount)));
-                    if (!string.IsNullOrEmpty(order.TimeInForce))
-                        parameters.Add((order.TimeInForce, "1"));
-                    break;
-                case PoloniexOrderType.ModifyOrder:
-                    command = "moveOrder";
-                    parameters.Add(("orderNumber", order.OrderId.ToString(CultureInfo.InvariantCulture)));
-                    parameters.Add(("rate", Num(order.Price)));
-                    if (order.Amount > 0)
-                        parameters.Add(("amount", Num(order.Amount)));
-                    if (!string.IsNullOrEmpty(order.TimeInForce))
-                        parameters.Add((order.TimeInForce, "1"));
-                    break;
-                case PoloniexOrderType.CancelOrder:
-                    command = "cancelOrder";
-                    parameters.Add(("orderNumber", order.OrderId.ToString(CultureInfo.InvariantCulture)));
-                    break;
-                case PoloniexOrderType.ClosePosition:
-                    command = "closeMarginPosition";
-                    parameters.Add(("currencyPair", order.Symbol));
-                    break;
-                default:
-                    return PoloniexResponse.FromError($"Unsupported order type {order.PoloniexOrderType}");
-            }
+                PoloniexOrderType.ExchangeBUY => await trading.Buy(order.Symbol, order.Price, order.Amount, order.TimeInForce),
+                PoloniexOrderType.ExchangeSELL => await trading.Sell(order.Symbol, order.Price, order.Amount, order.TimeInForce),
+                PoloniexOrderType.BuyMargin => await trading.MarginBuy(order.Symbol, order.Price, order.Amount),
+                PoloniexOrderType.SellMargin => await trading.MarginSell(order.Symbol, order.Price, order.Amount),
+                PoloniexOrderType.ModifyOrder => await trading.MoveOrder(order.OrderId, order.Price, order.Amount, order.TimeInForce),
+                PoloniexOrderType.CancelOrder => await trading.CancelOrder(order.OrderId),
+                PoloniexOrderType.ClosePosition => await trading.CloseMarginPosition(order.Symbol),
+                _ => PoloniexResponse.FromError($"Unsupported order type {order.PoloniexOrderType}"),
+            };
 
-            JToken response;
-            try
+            if (result.Success && result.OrderId is long orderNumber)
             {
-                response = await PrivateRequest(command, parameters.ToArray());
-            }
-            catch (PoloniexApiException ex)
-            {
-                return PoloniexResponse.FromError(ex.Message);
-            }
-
-            var result = new PoloniexResponse { Success = true, Message = response.Value<string>("message") };
-            if (response["success"] != null && response["success"].Type == JTokenType.Integer && response.Value<int>("success") == 0)
-                return PoloniexResponse.FromError(result.Message ?? command);
-            if (response["orderNumber"] != null && long.TryParse(response.Value<string>("orderNumber"), NumberStyles.Integer, CultureInfo.InvariantCulture, out var orderNumber))
-            {
-                result.OrderId = orderNumber;
                 placedMargin[orderNumber] = order.PoloniexOrderType is PoloniexOrderType.BuyMargin or PoloniexOrderType.SellMargin
                     || (order.PoloniexOrderType == PoloniexOrderType.ModifyOrder && placedMargin.TryGetValue(order.OrderId, out var wasMargin) && wasMargin);
             }
@@ -375,7 +326,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         public async Task<PoloniexOrder> GetOrderStatusById(long orderId)
         {
-            var response = await PrivateRequest("returnOrderStatus", ("orderNumber", orderId.ToString(CultureInfo.InvariantCulture)));
+            var response = await trading.GetOrderStatus(orderId);
             var result = response["result"] as JObject;
             if (response.Value<int?>("success") != 1 || result == null || result[orderId.ToString(CultureInfo.InvariantCulture)] is not JObject json)
                 throw new PoloniexApiException(result?.Value<string>("error") ?? $"Order {orderId} status is not available");
@@ -399,18 +350,19 @@ namespace PoloniexVendor.PoloniexAPI
         #region Push socket
 
         /// <summary>
-        /// Opens the push socket, signs in to the account channel and subscribes the pairs already
-        /// asked for.
+        /// Opens the pairs' push socket and, with keys, the account socket signed in to the account channel.
         /// </summary>
         public void Connect()
         {
             stopped = false;
+            ConnectMarket();
             OpenSocket().GetAwaiter().GetResult();
         }
 
         public void Disconnect()
         {
             stopped = true;
+            market.Disconnect();
             socketStop?.Cancel();
             try
             {
@@ -424,83 +376,103 @@ namespace PoloniexVendor.PoloniexAPI
 
             socket?.Dispose();
             socket = null;
-            books.Clear();
         }
 
         public void Subscribe(PoloniexTicker ticker, PoloniexSubscribeType type)
         {
-            var hadChannel = NeedsChannel(ticker.PoloniexSymbol);
-            SubscriptionCache.AddSubscription(ticker, type);
             markets.TryAdd(ticker.PoloniexSymbol, ticker);
             pairById.TryAdd(ticker.Id, ticker.PoloniexSymbol);
-
-            if (!hadChannel && NeedsChannel(ticker.PoloniexSymbol))
-            {
-                Send(new JObject { ["command"] = "subscribe", ["channel"] = ticker.PoloniexSymbol });
-            }
-            else if (type == PoloniexSubscribeType.Level2 && books.TryGetValue(ticker.PoloniexSymbol, out var book))
-            {
-                // A new book user gets the book held already.
-                OnQuoteLevel2?.Invoke(book.Clone());
-            }
+            market.Subscribe(ticker, type);
         }
 
-        public void Unsubscribe(PoloniexTicker ticker, PoloniexSubscribeType type)
-        {
-            var hadChannel = NeedsChannel(ticker.PoloniexSymbol);
-            SubscriptionCache.RemoveSubscription(ticker, type);
-            if (hadChannel && !NeedsChannel(ticker.PoloniexSymbol))
-            {
-                Send(new JObject { ["command"] = "unsubscribe", ["channel"] = ticker.PoloniexSymbol });
-                books.TryRemove(ticker.PoloniexSymbol, out _);
-            }
-        }
+        public void Unsubscribe(PoloniexTicker ticker, PoloniexSubscribeType type) => market.Unsubscribe(ticker, type);
 
         /// <summary>
         /// Best bid and ask of a pair whose book is held.
         /// </summary>
-        public bool TryGetQuoteLevel2(PoloniexTicker ticker, out PoloniexQuote quote)
+        public bool TryGetQuoteLevel2(PoloniexTicker ticker, out PoloniexQuote quote) => market.TryGetLastLevel1(ticker, out quote) && quote != null;
+
+        /// <summary>
+        /// Opens the pairs' socket and waits until it is open.
+        /// </summary>
+        private void ConnectMarket()
         {
-            quote = null;
-            if (!books.TryGetValue(ticker.PoloniexSymbol, out var book))
-                return false;
-            lock (book)
+            using var done = new ManualResetEventSlim();
+            Action opened = done.Set;
+            Exception error = null;
+            Action<Exception> failed = ex =>
             {
-                if (book.Asks == null || book.Bids == null || book.Asks.Count == 0 || book.Bids.Count == 0)
-                    return false;
-                quote = book.ToQuote();
+                error = ex;
+                done.Set();
+            };
+            market.Connected += opened;
+            market.ErrorOccurred += failed;
+            try
+            {
+                market.Connect();
+                done.Wait(TimeSpan.FromSeconds(30));
+            }
+            finally
+            {
+                market.Connected -= opened;
+                market.ErrorOccurred -= failed;
             }
 
-            return true;
+            if (!market.IsConnected)
+                throw new PoloniexApiException("The push socket did not open: " + error?.Message);
         }
 
-        private bool NeedsChannel(string symbol) =>
-            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) ||
-            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2) ||
-            SubscriptionCache.Has(symbol, PoloniexSubscribeType.Trades);
+        /// <summary>
+        /// The pairs' socket went away without Disconnect: open it again and subscribe the pairs again.
+        /// </summary>
+        private async Task ReconnectMarket()
+        {
+            OnDisconnectSockets?.Invoke();
+            var subscriptions = SubscriptionCache.CacheTickerByType.ToDictionary(p => p.Key, p => p.Value.ToList());
+            while (!stopped)
+            {
+                try
+                {
+                    await Task.Delay(1000);
+                    if (stopped)
+                        return;
+                    market.Disconnect();
+                    ConnectMarket();
+                    foreach (var pair in subscriptions)
+                        foreach (var ticker in pair.Value)
+                            market.Subscribe(ticker, pair.Key);
+                    OnConnectSockets?.Invoke();
+                    return;
+                }
+                catch (Exception ex)
+                {
+                    OnError?.Invoke(ex);
+                }
+            }
+        }
 
         private async Task OpenSocket()
         {
+            if (string.IsNullOrEmpty(apiKey))
+            {
+                OnConnectSockets?.Invoke();
+                return;
+            }
+
             socketStop = new CancellationTokenSource();
             var ws = new ClientWebSocket();
             await ws.ConnectAsync(new Uri(WebSocketUrl), socketStop.Token);
             socket = ws;
 
-            if (!string.IsNullOrEmpty(apiKey))
+            var payload = "nonce=" + NextNonce();
+            Send(new JObject
             {
-                var payload = "nonce=" + NextNonce();
-                Send(new JObject
-                {
-                    ["command"] = "subscribe",
-                    ["channel"] = AccountChannel,
-                    ["key"] = apiKey,
-                    ["payload"] = payload,
-                    ["sign"] = Sign(payload),
-                });
-            }
-
-            foreach (var ticker in SubscriptionCache.AllTickers().Where(t => NeedsChannel(t.PoloniexSymbol)))
-                Send(new JObject { ["command"] = "subscribe", ["channel"] = ticker.PoloniexSymbol });
+                ["command"] = "subscribe",
+                ["channel"] = AccountChannel,
+                ["key"] = apiKey,
+                ["payload"] = payload,
+                ["sign"] = Sign(payload),
+            });
 
             var stop = socketStop;
             _ = Task.Run(() => ReceiveLoop(ws, stop));
@@ -566,7 +538,6 @@ namespace PoloniexVendor.PoloniexAPI
                 return;
 
             OnDisconnectSockets?.Invoke();
-            books.Clear();
             // The socket went away without Disconnect: open it again.
             while (!stopped)
             {
@@ -593,92 +564,10 @@ namespace PoloniexVendor.PoloniexAPI
             if (channel == HeartbeatChannel || message.Count < 3 || message[2] is not JArray updates)
                 return;
 
-            if (channel == AccountChannel)
-            {
-                foreach (var update in updates.OfType<JArray>())
-                    await ProcessAccountUpdate(update);
+            if (channel != AccountChannel)
                 return;
-            }
-
             foreach (var update in updates.OfType<JArray>())
-                ProcessPairUpdate(channel, update);
-        }
-
-        private void ProcessPairUpdate(int channel, JArray update)
-        {
-            var now = Core.Instance.TimeUtils.DateTimeUtcNow;
-            switch (update[0].Value<string>())
-            {
-                case "i":
-                {
-                    var data = (JObject)update[1];
-                    var symbol = data.Value<string>("currencyPair");
-                    pairById[channel] = symbol;
-                    var book = new PoloniexQuoteLevelII
-                    {
-                        Symbol = symbol,
-                        DateTime = now,
-                        Asks = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][0]),
-                        Bids = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][1]),
-                    };
-                    books[symbol] = book;
-                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2))
-                        OnQuoteLevel2?.Invoke(book.Clone());
-                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) && TryGetQuoteLevel2(markets.GetValueOrDefault(symbol) ?? new PoloniexTicker { PoloniexSymbol = symbol }, out var first))
-                        OnQuote?.Invoke(first);
-                    break;
-                }
-                case "o":
-                {
-                    if (!pairById.TryGetValue(channel, out var symbol))
-                        return;
-                    var change = new PoloniexQuoteLevelII
-                    {
-                        Symbol = symbol,
-                        DateTime = now,
-                        Side = update[1].Value<int>() == 1 ? PoloniexOrderSide.Bid : PoloniexOrderSide.Sell,
-                        Price = update[2].Value<double>(),
-                        Size = update[3].Value<double>(),
-                    };
-                    var topChanged = false;
-                    if (books.TryGetValue(symbol, out var book))
-                    {
-                        lock (book)
-                        {
-                            try
-                            {
-                                topChanged = book.ApplyUpdate(change);
-                            }
-                            catch (InvalidOperationException)
-                            {
-                                // a side was or became empty
-                                topChanged = true;
-                            }
-                        }
-                    }
-
-                    if (SubscriptionCache.Has(symbol, PoloniexSubscribeType.Level2))
-                        OnQuoteLevel2?.Invoke(change);
-                    if (topChanged && SubscriptionCache.Has(symbol, PoloniexSubscribeType.Quote) && TryGetQuoteLevel2(markets.GetValueOrDefault(symbol) ?? new PoloniexTicker { PoloniexSymbol = symbol }, out var quote))
-                        OnQuote?.Invoke(quote);
-                    break;
-                }
-                case "t":
-                {
-                    if (!pairById.TryGetValue(channel, out var symbol) || !SubscriptionCache.Has(symbol, PoloniexSubscribeType.Trades))
-                        return;
-                    OnLast?.Invoke(new PoloniexLast
-                    {
-                        Id = update[1].Value<string>(),
-                        Symbol = symbol,
-                        Side = update[2].Value<int>() == 1 ? PoloniexOrderSide.Buy : PoloniexOrderSide.Sell,
-                        Price = update[3].Value<double>(),
-                        Size = update[4].Value<double>(),
-                        DateTime = DateTimeOffset.FromUnixTimeSeconds(update[5].Value<long>()).UtcDateTime,
-                    });
-                    break;
-                }
-            }
+                await ProcessAccountUpdate(update);
         }
 
         private async Task ProcessAccountUpdate(JArray update)
@@ -769,8 +658,7 @@ namespace PoloniexVendor.PoloniexAPI
         /// </summary>
         private async Task RefreshPosition(string symbol)
         {
-            var response = await PrivateRequest("getMarginPosition", ("currencyPair", symbol));
-            var position = response is JObject json ? ReadPosition(symbol, json) : null;
+            var position = (await ReadPositions()).FirstOrDefault(p => p.Symbol == symbol);
             if (position != null)
             {
                 PositionsCache[symbol] = position;
@@ -788,58 +676,10 @@ namespace PoloniexVendor.PoloniexAPI
 
         private JsonSerializer Serializer => JsonSerializer.Create(jsonSettings);
 
-        private async Task<T> PublicRequest<T>(string command, params (string Name, string Value)[] parameters)
-        {
-            var query = "command=" + command + string.Concat(parameters.Select(p => "&" + p.Name + "=" + Uri.EscapeDataString(p.Value)));
-            using var request = new HttpRequestMessage(HttpMethod.Get, RestUrl.TrimEnd('/') + "/public?" + query);
-            var response = await Send(request);
-            return response.ToObject<T>(Serializer);
-        }
-
-        private async Task<JToken> PrivateRequest(string command, params (string Name, string Value)[] parameters)
-        {
-            var body = "command=" + command + "&nonce=" + NextNonce() + string.Concat(parameters.Select(p => "&" + p.Name + "=" + Uri.EscapeDataString(p.Value)));
-            using var request = new HttpRequestMessage(HttpMethod.Post, RestUrl.TrimEnd('/') + "/tradingApi")
-            {
-                Content = new StringContent(body, Encoding.UTF8, "application/x-www-form-urlencoded"),
-            };
-            request.Headers.Add("Key", apiKey);
-            request.Headers.Add("Sign", Sign(body));
-            return await Send(request);
-        }
-
-        private async Task<JToken> Send(HttpRequestMessage request)
-        {
-            var watch = Stopwatch.StartNew();
-            using var response = await Http.SendAsync(request, PoloniexExtensions.ConnectionCancellationToken);
-            var text = await response.Content.ReadAsStringAsync();
-            RoundTripTime = watch.Elapsed;
-
-            JToken json;
-            try
-            {
-                json = JToken.Parse(text);
-            }
-            catch (JsonReaderException)
-            {
-                throw new PoloniexApiException($"{(int)response.StatusCode} {response.ReasonPhrase}");
-            }
-
-            if (json is JObject obj && obj["error"] != null)
-                throw new PoloniexApiException(obj.Value<string>("error"));
-            if (!response.IsSuccessStatusCode)
-                throw new PoloniexApiException($"{(int)response.StatusCode} {response.ReasonPhrase}");
-            return json;
-        }
-
         private string NextNonce() => Interlocked.Increment(ref nonce).ToString(CultureInfo.InvariantCulture);
 
         private string Sign(string text) =>
             Convert.ToHexString(HMACSHA512.HashData(Encoding.UTF8.GetBytes(secretKey ?? string.Empty), Encoding.UTF8.GetBytes(text))).ToLowerInvariant();
-
-        private static string Int(int value) => value.ToString(CultureInfo.InvariantCulture);
-
-        private static string Num(double value) => value.ToString("0.########", CultureInfo.InvariantCulture);
 
         private static DateTime ParseDate(string text) =>
             DateTime.SpecifyKind(DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal), DateTimeKind.Utc);

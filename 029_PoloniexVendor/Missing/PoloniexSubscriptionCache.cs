@@ -46,22 +46,19 @@ namespace PoloniexVendor.PoloniexAPI
             }
         }
 
-        public bool Has(string poloniexSymbol, PoloniexSubscribeType type)
+        public void Clear()
         {
             lock (sync)
-                return CacheTickerByType[type].Any(t => t.PoloniexSymbol == poloniexSymbol);
+            {
+                foreach (var list in CacheTickerByType.Values)
+                    list.Clear();
+            }
         }
 
         public bool IsSubscribed(string poloniexSymbol)
         {
             lock (sync)
                 return CacheTickerByType.Values.Any(list => list.Any(t => t.PoloniexSymbol == poloniexSymbol));
-        }
-
-        public List<PoloniexTicker> AllTickers()
-        {
-            lock (sync)
-                return CacheTickerByType.Values.SelectMany(l => l).GroupBy(t => t.PoloniexSymbol).Select(g => g.First()).ToList();
         }
     }
 }
