@@ -44,6 +44,8 @@ namespace com.dxfeed.api
         void AddSymbols(params string[] symbols);
         void RemoveSymbols(params string[] symbols);
         void SetSource(params string[] sources);
+        void AddSource(params string[] sources);
+        IList<string> GetSymbols();
         void Clear();
     }
 }
@@ -291,6 +293,14 @@ namespace com.dxfeed.native
         }
 
         public void SetSource(params string[] sources) { }
+
+        public void AddSource(params string[] sources) { }
+
+        public IList<string> GetSymbols()
+        {
+            lock (symbols)
+                return symbols.ToList();
+        }
 
         public void Clear()
         {

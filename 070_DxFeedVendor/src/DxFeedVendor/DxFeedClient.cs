@@ -41,7 +41,7 @@ namespace DxFeedVendor
         private HttpClient httpClient;
         private readonly IDictionary<string, HistoryCandleListener> candleListenersCache;
         private readonly IDictionary<string, DxFeedSubscriberCache> subscribersByExchangeCode;
-        private readonly IDictionary<string, IDictionary<string, DxFeedOrderBookSubscription>> subscribersByOrderSource;
+        private readonly IDictionary<string, IDictionary<string, OrderbookSubscriber>> subscribersByOrderSource;
         private readonly DayBarListener dayBarListener;
         private readonly DxFeedLimitWaiter candledataWaiter;
         private readonly object historyObject;
@@ -67,7 +67,7 @@ namespace DxFeedVendor
         public DxFeedClient()
         {
             subscribersByExchangeCode = new Dictionary<string, DxFeedSubscriberCache>();
-            subscribersByOrderSource = new Dictionary<string, IDictionary<string, DxFeedOrderBookSubscription>>();
+            subscribersByOrderSource = new Dictionary<string, IDictionary<string, OrderbookSubscriber>>();
             dayBarListener = new DayBarListener()
             {
                 OnFundamentalHandler = OnDayBarSummaryHandler,
@@ -197,8 +197,8 @@ namespace DxFeedVendor
                 {
                     foreach (var reсonstructor in iterator.Values)
                     {
-                        reсonstructor.OnSnapshot -= OrderBookReconstructor_OnShanpshot;
-                        reсonstructor.OnUpdate -= OrderBookReconstructor_OnUpdate;
+                        reсonstructor.newOrderSnapshotArrived -= OrderBookReconstructor_OnShanpshot;
+                        reсonstructor.newOrderIncreamentalArrived -= OrderBookReconstructor_OnUpdate;
                         reсonstructor.Dispose();
                     }
                 }
@@ -790,18 +790,18 @@ namespace DxFeedVendor
             {
                 if (!subscribersByOrderSource.TryGetValue(symbol.BaseSymbol, out var byOrderSource))
                 {
-                    subscribersByOrderSource[symbol.BaseSymbol] = byOrderSource = new Dictionary<string, DxFeedOrderBookSubscription>();
+                    subscribersByOrderSource[symbol.BaseSymbol] = byOrderSource = new Dictionary<string, OrderbookSubscriber>();
                 }
                 // One order-book subscription is shared per base symbol and order source.
                 // Subscribers for different exchange codes are attached to it.
                 if (!byOrderSource.TryGetValue(orderSource, out var orderBookSubscription))
                 {
-                    byOrderSource[orderSource] = orderBookSubscription = new DxFeedOrderBookSubscription
+                    byOrderSource[orderSource] = orderBookSubscription = new OrderbookSubscriber
                         (handler => connection.CreateIncOrderSnapshotSubscription(handler), symbol.BaseSymbol, orderSource);
-                    orderBookSubscription.OnSnapshot += OrderBookReconstructor_OnShanpshot;
-                    orderBookSubscription.OnUpdate += OrderBookReconstructor_OnUpdate;
+                    orderBookSubscription.newOrderSnapshotArrived += OrderBookReconstructor_OnShanpshot;
+                    orderBookSubscription.newOrderIncreamentalArrived += OrderBookReconstructor_OnUpdate;
                 }
-                orderBookSubscription.AddSubscriber(subscriber);
+                orderBookSubscription.Subscribe(subscriber);
                 // The subscriber remembers its source so that the unsubscribe path and OnOrder can
                 // find the matching book.
                 subscriber.OrderBookSource = orderSource;
@@ -876,11 +876,11 @@ namespace DxFeedVendor
                 && subscribersByOrderSource.TryGetValue(symbol.BaseSymbol, out var byOrderSource)
                 && byOrderSource.TryGetValue(subscriber.OrderBookSource, out var orderBookSubscription))
             {
-                orderBookSubscription.RemoveSubscriber(subscriber);
+                orderBookSubscription.Unsubscribe(subscriber);
                 if (!orderBookSubscription.HasSubscribers)
                 {
-                    orderBookSubscription.OnSnapshot -= OrderBookReconstructor_OnShanpshot;
-                    orderBookSubscription.OnUpdate -= OrderBookReconstructor_OnUpdate;
+                    orderBookSubscription.newOrderSnapshotArrived -= OrderBookReconstructor_OnShanpshot;
+                    orderBookSubscription.newOrderIncreamentalArrived -= OrderBookReconstructor_OnUpdate;
                     orderBookSubscription.Dispose();
 
                     byOrderSource.Remove(subscriber.OrderBookSource);

@@ -14,6 +14,7 @@ using com.dxfeed.api.candle;
 using com.dxfeed.api.data;
 using com.dxfeed.api.events;
 using Instrument = com.dxfeed.ipf.InstrumentProfile;
+using Side = com.dxfeed.api.data.Side;
 namespace DxFeedVendor
 {
     /// <summary>
