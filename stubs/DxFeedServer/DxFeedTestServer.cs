@@ -116,6 +116,10 @@ public sealed class DxFeedTestServer : IDisposable
     public int PublishTimeAndSale(string symbol, double price, double size, string side, DateTime time) =>
         Publish("TimeAndSale", symbol, $"Scope=Composite\tTime={Ms(time)}\tPrice={F(price)}\tSize={F(size)}\tSide={side}\tValid=true");
 
+    /// <summary>An order of the symbol's book (flags as stubs/DxFeed's EventFlag, e.g. 4 begins a snapshot, 2 removes).</summary>
+    public int PublishOrder(string symbol, long index, string side, double price, double size, int flags) =>
+        Publish("Order", symbol, $"Scope=Order\tIndex={index}\tSide={side}\tPrice={F(price)}\tSize={F(size)}\tFlags={flags}\tTime={Ms(DateTime.UtcNow)}");
+
     private int Publish(string type, string symbol, string fields)
     {
         var count = 0;

@@ -106,4 +106,31 @@ public sealed class DxFeedVendorTests
         fixture.WaitFor(() => fixture.Server.SubscribersOf("Quote", id) == 0 && fixture.Server.SubscribersOf("TimeAndSale", id) == 0
             && fixture.Server.SubscribersOf("Trade", id) == 0, "the feed released");
     }
+
+    // Job: a symbol's market depth comes from the feed's order book (OrderbookSubscriber): snapshot, then orders added and removed.
+    [Fact]
+    public void MarketDepthComesFromTheFeedsOrderBook()
+    {
+        var front = fixture.Connection.BusinessObjects.GetSymbol(DxFeedFixture.Front);
+        var doms = new System.Collections.Concurrent.ConcurrentQueue<DOMQuote>();
+        var levels = new System.Collections.Concurrent.ConcurrentQueue<Level2Quote>();
+        Level2Handler onLevel2 = (_, l, d) => { if (d != null) doms.Enqueue(d); if (l != null) levels.Enqueue(l); };
+        front.NewLevel2 += onLevel2;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.SubscribersOf("Order", DxFeedFixture.Front) > 0, "the order-book subscription");
+            fixture.Server.PublishOrder(DxFeedFixture.Front, 1, "Sell", 5001, 3, 4);
+            fixture.WaitFor(() => doms.Any(d => d.Asks.Any(a => a.Id == "1")), "the book's snapshot");
+            Assert.Equal((5001d, 3d), doms.Last(d => d.Asks.Any(a => a.Id == "1")).Asks.Select(a => (a.Price, a.Size)).Single());
+
+            fixture.Server.PublishOrder(DxFeedFixture.Front, 2, "Buy", 5000, 4, 0);
+            fixture.Server.PublishOrder(DxFeedFixture.Front, 1, "Sell", 5001, 3, 2);
+            fixture.WaitFor(() => levels.Any(l => l.Id == "1" && l.Closed), "the ask removed");
+            Assert.Contains(levels, l => l.Id == "2" && l.PriceType == QuotePriceType.Bid && l.Price == 5000 && l.Size == 4 && !l.Closed);
+        }
+        finally
+        {
+            front.NewLevel2 -= onLevel2;
+        }
+    }
 }
