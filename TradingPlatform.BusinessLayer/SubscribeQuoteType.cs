@@ -20,6 +20,7 @@ public enum SubscribeQuoteType
     Terminal = Quote,
     DOM = Level2,
     AllLast = Last,
+    Ticks = Last,
     // names 035's QUAREVIA vendor uses
     COB = Quote,
 }

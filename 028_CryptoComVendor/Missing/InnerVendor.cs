@@ -10,6 +10,6 @@ namespace Core
     {
         public abstract bool ContainsSymbol(string symbolId);
 
-        public bool IsConnected { get; protected set; }
+        public virtual bool IsConnected { get; protected set; }
     }
 }

@@ -59,7 +59,7 @@ namespace CryptoComVendor.Protocol.V2
             base.Disconnect();
         }
 
-        private void Hook(ApiClient client)
+        protected void Hook(ApiClient client)
         {
             client.QuoteUpdated += OnQuote;
             client.TradeUpdated += OnTrade;
@@ -153,13 +153,6 @@ namespace CryptoComVendor.Protocol.V2
                     Open = (double)c["o"], High = (double)c["h"], Low = (double)c["l"], Close = (double)c["c"], Volume = (double)c["v"],
                 }).ToList();
         }
-    }
-
-    internal class SpotMarketDataClient : MarketDataClient
-    {
-        public SpotMarketDataClient(SpotPublicApi api, bool isLive) : base(api, SymbolType.Crypto, s => new SpotApiClient(s)) { }
-
-        protected override VendorSymbol StreamSymbol(string id) => new SpotSymbol(id);
     }
 
     internal class DerivativeMarketDataClient : MarketDataClient

@@ -19,6 +19,9 @@ namespace CryptoComVendor.Protocol.V2
         public JArray GetCandles(string instrument, string period, DateTime from, DateTime to, CancellationToken token) =>
             Get($"candles?instrument={instrument}&period={period}&from={from.ToUnixMilliseconds()}&to={to.ToUnixMilliseconds()}", token);
 
+        public JArray GetCandles(string instrument, string period, long count, DateTime to, CancellationToken token) =>
+            Get($"candles?instrument={instrument}&period={period}&count={count}&to={to.ToUnixMilliseconds()}", token);
+
         public JArray GetTickers(string instrument, CancellationToken token) => Get($"tickers?instrument_name={instrument}", token);
 
         protected JArray Get(string path, CancellationToken token)

@@ -118,7 +118,29 @@ namespace 넌
     {
         protected readonly Dictionary<string, MessageOpenOrder> 낦낞 = new Dictionary<string, MessageOpenOrder>();
 
+        private readonly 냶.냶냭 connection;
+
         protected 넌냨(PublicApi api, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(api, symbolType, createStream) { }
+
+        /// <summary>A vendor over its own client (냶너): the client's pushes are this vendor's quotes, trades and book.</summary>
+        protected 넌냨(냶.냶냭 client) : base(client.Api, SymbolType.Crypto, null)
+        {
+            connection = client;
+            Hook(client);
+        }
+
+        public override bool IsConnected { get => connection?.IsConnected ?? base.IsConnected; protected set => base.IsConnected = value; }
+
+        /// <summary>The periods the exchange's candles come in; a requested period maps to the longest not above it.</summary>
+        protected virtual Period[] AllowedPeriods => [Period.MIN1, Period.HOUR1, Period.DAY1];
+
+        protected Period 낿(Period period) => AllowedPeriods.Where(p => p.Ticks <= period.Ticks).DefaultIfEmpty(AllowedPeriods[0]).Last();
+
+        internal virtual bool 낿(string symbolId) => GetSymbol(symbolId) != null;
+
+        internal virtual 냶.냶넌 낒(string symbolId) => GetSymbol(symbolId);
+
+        public override bool ContainsSymbol(string symbolId) => 낿(symbolId);
 
         protected MessageAsset 낭(string currency) => new MessageAsset { Id = currency, Name = currency };
 
@@ -231,6 +253,11 @@ namespace 넌
         internal static Side 낿(CryptoComSide side) => side.ToTradingSide();
         internal static CryptoComTimeInForce 낿(TimeInForce timeInForce) => timeInForce.ToCryptoComTimeInForce();
         internal static long 낿(DateTime time) => time.ToUnixMilliseconds();
+        internal static CryptoComPeriod 낿(Period period) => Enum.GetValues<CryptoComPeriod>()[Array.IndexOf(Periods, period)];
+
+        /// <summary>The platform's periods in CryptoComPeriod's order.</summary>
+        private static readonly Period[] Periods = [Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.HOUR6,
+            Period.HOUR12, Period.DAY1, Period.WEEK1, new Period(BasePeriod.Week, 2), Period.MONTH1];
     }
 }
 

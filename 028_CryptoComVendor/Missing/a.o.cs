@@ -17,6 +17,13 @@ namespace a
         internal static string 넁() => "{넁}";
         internal static string 넉() => "{넉}";
         internal static string 넌() => "{넌}";
+        // used by the spot vendor 냶너 (messages, separator, additional info)
+        internal static string 낒냶() => "{낒냶}";
+        internal static string 낒냎() => "{낒냎}";
+        internal static string 낒낰() => "{낒낰}";
+        internal static string 낒낣() => "{낒낣}";
+        internal static string 냈() => "{냈}";
+        internal static string 낒냯() => "{낒냯}";
         // used by the Clients/ (channel names, message names, REST paths)
         internal static string 낒낒() => "{낒낒}";
         internal static string 낒낭() => "{낒낭}";

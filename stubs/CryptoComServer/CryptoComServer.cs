@@ -70,19 +70,26 @@ public sealed class CryptoComServer : IDisposable
         }
     }
 
+    private static JObject Instrument(string b, string q) => new()
+    {
+        ["id"] = b + "_" + q, ["base"] = b, ["quote"] = q, ["tick_size"] = 0.01,
+        ["instrument_name"] = b + "_" + q, ["base_currency"] = b, ["quote_currency"] = q, ["price_decimals"] = 2, ["quantity_decimals"] = 4,
+    };
+
     private JObject Handle(HttpListenerRequest request)
     {
         string path = request.Url!.AbsolutePath.Trim('/');
         if (path == "instruments")
             return new JObject { ["code"] = 0, ["data"] = new JArray(
-                new JObject { ["id"] = "BTC_USDT", ["base"] = "BTC", ["quote"] = "USDT", ["tick_size"] = 0.01 },
-                new JObject { ["id"] = "ETH_USDT", ["base"] = "ETH", ["quote"] = "USDT", ["tick_size"] = 0.01 }) };
+                Instrument("BTC", "USDT"), Instrument("ETH", "USDT")) };
         if (path == "tickers")
             return new JObject { ["code"] = 0, ["data"] = new JArray(Ticker(request.QueryString["instrument_name"]!)) };
         if (path == "candles")
         {
-            long from = long.Parse(request.QueryString["from"]!), to = long.Parse(request.QueryString["to"]!);
+            long to = long.Parse(request.QueryString["to"]!);
             long step = request.QueryString["period"] switch { "1D" => 86_400_000, "1h" => 3_600_000, _ => 60_000 };
+            // the spot client asks for a count of candles ending at "to"
+            long from = request.QueryString["from"] is string f ? long.Parse(f) : to - long.Parse(request.QueryString["count"]!) * step;
             var data = new JArray();
             for (long t = from - from % step; t < to; t += step)
             {

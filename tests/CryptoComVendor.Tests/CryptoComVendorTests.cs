@@ -36,6 +36,20 @@ public class CryptoComVendorTests : IDisposable
         Assert.Equal(from.Ticks, bars[0].TicksLeft);
     }
 
+    // job: the spot vendor's history, asked as the count of bars ending at the request's end
+    [Fact]
+    public void LoadsSpotBarsEndingAtTheRequestEnd()
+    {
+        var vendor = new CompositeVendor(new SpotMarketDataClient(new SpotPublicApi(Settings), false));
+        vendor.Connect(new ConnectRequestParameters());
+        var from = new DateTime(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc);
+        var bars = vendor.LoadHistory(new HistoryRequestParameters
+        {
+            SymbolId = "BTC_USDT", Aggregation = new HistoryAggregationTime(Period.HOUR1), FromTime = from, ToTime = from.AddHours(3)
+        });
+        Assert.Equal(new[] { from, from.AddHours(1), from.AddHours(2) }, bars.Select(b => new DateTime(b.TicksLeft, DateTimeKind.Utc)));
+    }
+
     [Fact]
     public void PlacesSignedOrderThroughTradingComposite()
     {

@@ -39,7 +39,7 @@ internal class 냶너(냶냭 client, bool supportMarginTrading) : 넌.넌냨(cli
 		Period.HOUR12,
 		Period.DAY1,
 		Period.WEEK1,
-		new Period(BasePeriod.Week, 2L),
+		new Period(BasePeriod.Week, 2),
 		Period.MONTH1
 	};
 

@@ -1,0 +1,84 @@
+using Clients;
+using CryptoComVendor.API.Enums;
+using CryptoComVendor.API.Objects.Common;
+using CryptoComVendor.Protocol.V2;
+using 넌;
+
+namespace 냶
+{
+    /// <summary>
+    /// The client of the spot vendor 냶너 (written from its calls): the part's SpotApiClient (quotes, book and trades
+    /// by channel) under the vendor's call names, with the instruments and candles of the market's public REST.
+    /// </summary>
+    internal class 냶냭 : SpotApiClient
+    {
+        internal readonly PublicApi Api;
+
+        public 냶냭(PublicApi api) : base(api.Settings) => Api = api;
+
+        internal bool 낿(CancellationToken token, out string error) => Connect(token, out error);
+        internal void 낿() => Disconnect();
+
+        internal 냶넎[] 낒(CancellationToken token, out string error) => Rest(() => Api.GetInstruments(token).ToObject<냶넎[]>(), out error);
+
+        /// <summary>The count of candles of the period ending at the time.</summary>
+        internal 넌널[] 낿(냶넌 symbol, CryptoComPeriod period, DateTime to, long count, CancellationToken token, out string error) =>
+            Rest(() => Api.GetCandles(symbol.Id, period.GetEnumMember(), count, to, token).ToObject<넌널[]>(), out error);
+
+        private static T[] Rest<T>(Func<T[]> call, out string error)
+        {
+            error = null;
+            try
+            {
+                return call();
+            }
+            catch (Exception ex)
+            {
+                error = ex.GetBaseException().Message;
+                return [];
+            }
+        }
+
+        internal void 낭(냶넌 symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Quote, incremental);
+        internal void 넌(냶넌 symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Book, incremental);
+        internal void 낿(냶넌 symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Trade, incremental);
+        internal void 낰(냶넌 symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Quote, incremental);
+        internal void 낣(냶넌 symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Book, incremental);
+        internal void 냶(냶넌 symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Trade, incremental);
+    }
+
+    /// <summary>A spot pair as 냶너 keeps it: the part's Instrument.</summary>
+    internal class 냶넎 : Instrument { }
+}
+
+namespace 넌
+{
+    /// <summary>The instrument's base: the part's currency-name formatting.</summary>
+    internal abstract class 넌냢 : CryptoComBaseData
+    {
+        protected string 낿(string currency) => FormatCurrencyName(currency);
+    }
+
+    /// <summary>A candle of 냶너's history: the REST candle with its time in UTC.</summary>
+    internal class 넌널 : CandleItem
+    {
+        public DateTime TimeUtc => DateTimeOffset.FromUnixTimeMilliseconds(T).UtcDateTime;
+        public double Open => O;
+        public double High => H;
+        public double Low => L;
+        public double Close => C;
+        public double Volume => V;
+    }
+
+    /// <summary>A vendor that says whether it trades on margin (the order types read it).</summary>
+    internal interface 넌냹 : IMarginTradingVendor { }
+}
+
+namespace CryptoComVendor.Protocol.V2
+{
+    /// <summary>The spot market's data client Connect builds: the part's spot vendor 냶너 (market data only, no margin).</summary>
+    internal class SpotMarketDataClient : 냶.냶너
+    {
+        public SpotMarketDataClient(SpotPublicApi api, bool isLive) : base(new 냶.냶냭(api), false) { }
+    }
+}
