@@ -36,6 +36,7 @@ public enum SymbolType
     /// <summary>Economic figures (published actual values).</summary>
     Economic,
     Cryptocurrency = Crypto,
+    CRYPTO = Crypto,
     Cfd = CFD,
     OptionsSeries = 110,
     /// <summary>Currency pairs (the synthetics screen's leg lookup names them so).</summary>

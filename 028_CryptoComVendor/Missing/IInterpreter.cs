@@ -55,8 +55,6 @@ namespace CryptoComVendor.Protocol.V2
         ExchangeSymbol GetExchangeSymbol(string symbol);
     }
 
-    internal interface IMarginTradingVendor
-    {
-        bool SupportMarginTrading { get; }
-    }
+    /// <summary>The vendor the order types read (넌냹, as the spot vendor 냶너 names it).</summary>
+    internal interface IMarginTradingVendor : 넌.넌냹 { }
 }

@@ -71,7 +71,10 @@ namespace 넌
     }
 
     /// <summary>A vendor that says whether it trades on margin (the order types read it).</summary>
-    internal interface 넌냹 : IMarginTradingVendor { }
+    internal interface 넌냹
+    {
+        bool SupportMarginTrading { get; }
+    }
 }
 
 namespace CryptoComVendor.Protocol.V2

@@ -17,6 +17,13 @@ namespace a
         internal static string 넁() => "{넁}";
         internal static string 넉() => "{넉}";
         internal static string 넌() => "{넌}";
+        // used by the order types (trade mode and post-only settings)
+        internal static string 냍() => "{냍}";
+        internal static string 냉() => "{냉}";
+        internal static string 냰() => "{냰}";
+        internal static string 넆() => "{넆}";
+        internal static string 냨() => "{냨}";
+        internal static string 낳() => "{낳}";
         // used by the spot vendor 냶너 (messages, separator, additional info)
         internal static string 낒냶() => "{낒냶}";
         internal static string 낒냎() => "{낒냎}";

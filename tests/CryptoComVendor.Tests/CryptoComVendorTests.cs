@@ -63,6 +63,15 @@ public class CryptoComVendorTests : IDisposable
         Assert.Equal(TradingOperationResultStatus.Failure, unknown.Status);
     }
 
+    // job: the simulated connection lists the exchange's order types (nothing handed them on)
+    [Fact]
+    public void TradingConnectionListsTheFourOrderTypes()
+    {
+        var vendor = new TradingCompositeVendor(new SpotTradingClient(new SpotPrivateApi("key1", "secret1", Settings), false));
+        var types = vendor.GetAllowedOrderTypes(CancellationToken.None);
+        Assert.Equal(new[] { OrderTypeBehavior.Market, OrderTypeBehavior.Limit, OrderTypeBehavior.Stop, OrderTypeBehavior.StopLimit }, types.Select(t => t.Behavior));
+    }
+
     [Fact]
     public void WrongSecretIsRefused()
     {

@@ -439,6 +439,22 @@ namespace CryptoComVendor.Protocol.V2
 		}
 
 		/// <summary>
+		/// The exchange's order types (GTC, IOC and FOK, the ones the trading vendor converts); they read this
+		/// vendor's margin support, and the limit ones offer the post-only option the trading vendor sends.
+		/// </summary>
+		public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+		{
+			TimeInForce[] tifs = { TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK };
+			return new List<OrderType>
+			{
+				new 넌.CryptoComMarketOrderType(this, tifs),
+				new 넌.CryptoComLimitOrderType(this, tifs),
+				new 넌.CryptoComStopOrderType(this, tifs),
+				new 넌.CryptoComStopLimitOrderType(this, tifs)
+			};
+		}
+
+		/// <summary>
 		/// Fixed rules are listed first and each client's rules are added after them, so a client
 		/// may repeat a rule name with a different value.
 		/// </summary>

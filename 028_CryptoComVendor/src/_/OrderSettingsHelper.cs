@@ -23,11 +23,11 @@ namespace 넌
 			SettingItemSelectorLocalized item = new SettingItemSelectorLocalized(a.o.냍(), new SelectItem(a.o.냵(), (int)tradeMode),
 				new List<SelectItem>()
 				{
-					new SelectItem(loc._(a.o.냉(), val: a.o.냰()), (int)CryptoComTradeMode.Spot),
-					new SelectItem(loc._(a.o.넆(), val: a.o.냰()), (int)CryptoComTradeMode.Margin)
+					new SelectItem(loc._(a.o.냉(), a.o.냰()), (int)CryptoComTradeMode.Spot),
+					new SelectItem(loc._(a.o.넆(), a.o.냰()), (int)CryptoComTradeMode.Margin)
 				})
 			{
-				Text = loc._(a.o.냨(), val: a.o.냰()),
+				Text = loc._(a.o.냨(), a.o.냰()),
 				SortIndex = sortIndex
 			};
 			items.Add(item);
@@ -41,7 +41,7 @@ namespace 넌
 			IList<SettingItem> items = settings;
 			SettingItemBoolean item = new SettingItemBoolean(a.o.냺(), value, sortIndex)
 			{
-				Text = loc._(a.o.낳(), val: a.o.냰())
+				Text = loc._(a.o.낳(), a.o.냰())
 			};
 			items.Add(item);
 		}
