@@ -36,6 +36,20 @@ public class CryptoComVendorTests : IDisposable
         Assert.Equal(from.Ticks, bars[0].TicksLeft);
     }
 
+    // job: the spot vendor's history, asked as the count of bars ending at the request's end
+    [Fact]
+    public void LoadsSpotBarsEndingAtTheRequestEnd()
+    {
+        var vendor = new CompositeVendor(new SpotMarketDataClient(new SpotPublicApi(Settings), false));
+        vendor.Connect(new ConnectRequestParameters());
+        var from = new DateTime(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc);
+        var bars = vendor.LoadHistory(new HistoryRequestParameters
+        {
+            SymbolId = "BTC_USDT", Aggregation = new HistoryAggregationTime(Period.HOUR1), FromTime = from, ToTime = from.AddHours(3)
+        });
+        Assert.Equal(new[] { from, from.AddHours(1), from.AddHours(2) }, bars.Select(b => new DateTime(b.TicksLeft, DateTimeKind.Utc)));
+    }
+
     [Fact]
     public void PlacesSignedOrderThroughTradingComposite()
     {
@@ -47,6 +61,15 @@ public class CryptoComVendorTests : IDisposable
 
         var unknown = vendor.PlaceOrder(new PlaceOrderRequestParameters { SymbolId = "XRP_USDT", Side = Side.Buy, Quantity = 1 });
         Assert.Equal(TradingOperationResultStatus.Failure, unknown.Status);
+    }
+
+    // job: the simulated connection lists the exchange's order types (nothing handed them on)
+    [Fact]
+    public void TradingConnectionListsTheFourOrderTypes()
+    {
+        var vendor = new TradingCompositeVendor(new SpotTradingClient(new SpotPrivateApi("key1", "secret1", Settings), false));
+        var types = vendor.GetAllowedOrderTypes(CancellationToken.None);
+        Assert.Equal(new[] { OrderTypeBehavior.Market, OrderTypeBehavior.Limit, OrderTypeBehavior.Stop, OrderTypeBehavior.StopLimit }, types.Select(t => t.Behavior));
     }
 
     [Fact]
