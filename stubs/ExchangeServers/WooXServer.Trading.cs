@@ -388,6 +388,9 @@ public partial class WooXServer
 
     // ---- private stream ----
 
+    /// <summary>The private stream's client asks for its own (hidden, so marker) subprotocol: it is answered.</summary>
+    protected override string SubProtocol(string requested) => requested;
+
     private void OnPrivateMessage(WebSocketSession session, JsonObject message)
     {
         var eventName = (string)message["event"];

@@ -3,11 +3,9 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
 using System.Net.Http;
-using System.Net.WebSockets;
 using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
-using System.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
@@ -20,7 +18,7 @@ namespace WooXVendor
     /// <summary>
     /// The trading side of the exchange access (WooXTradingVendor's calls): the account's REST requests, signed with the
     /// connection's key and secret (HMAC-SHA256 of the query or body, '|' and the timestamp, sent as headers), and the
-    /// private stream (TradingWs): authenticated the same way, subscribed to the account's topics, whose messages go to
+    /// private stream (TradingWs, on the part's WooXWebSocketClient): authenticated the same way, subscribed to the account's topics, whose messages go to
     /// the subscribed handlers.
     /// </summary>
     internal partial class WooXApiClient : IWooXTickersProvider
@@ -33,8 +31,7 @@ namespace WooXVendor
 
         private readonly HttpClient privateHttp = new();
         private readonly JsonSerializerSettings jsonSettings = new() { NullValueHandling = NullValueHandling.Ignore, ContractResolver = new Newtonsoft.Json.Serialization.CamelCasePropertyNamesContractResolver() };
-        private ClientWebSocket privateSocket;
-        private CancellationTokenSource privateStop;
+        private WooXPrivateStream privateSocket;
         private WooXExecutionReportHandler executionReport;
         private WooXAlgoOrderHandler algoOrder;
         private WooXPositionHandler position;
@@ -164,92 +161,55 @@ namespace WooXVendor
                 this.StopPrivateStream();
         }
 
-        /// <summary>Opens the private stream, authenticates, subscribes the account's topics and reads it until stopped.</summary>
+        /// <summary>Opens the private stream (the part's WooXWebSocketClient), authenticates and subscribes the account's topics.</summary>
         internal void StartPrivateStream(CancellationToken token)
         {
             this.StopPrivateStream();
-            var socket = new ClientWebSocket();
-            var stop = CancellationTokenSource.CreateLinkedTokenSource(token);
             try
             {
-                socket.ConnectAsync(new Uri(this.Configuration.TradingWs), stop.Token).GetAwaiter().GetResult();
+                var socket = new WooXPrivateStream(this.Configuration.TradingWs);
+                socket.MessageReceived += this.OnPrivateMessage;
+                this.privateSocket = socket;
+                if (!socket.Connect(token, out string error))
+                {
+                    TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(error, LoggingLevel.Error, this.Configuration.ConnectionName);
+                    this.StopPrivateStream();
+                    return;
+                }
                 var timestamp = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString(CultureInfo.InvariantCulture);
-                this.SendPrivate(socket, new JObject
+                socket.Request(new JObject
                 {
                     ["id"] = "auth",
                     ["event"] = "auth",
                     ["params"] = new JObject { ["apikey"] = this.Configuration.ApiKey, ["sign"] = Sign(this.Configuration.SecretKey, "|" + timestamp), ["timestamp"] = timestamp }
-                }, stop.Token);
+                });
                 foreach (var topic in PrivateTopics)
-                    this.SendPrivate(socket, new JObject { ["id"] = topic, ["event"] = "subscribe", ["topic"] = topic }, stop.Token);
+                    socket.Request(new JObject { ["id"] = topic, ["event"] = "subscribe", ["topic"] = topic });
             }
-            catch (Exception ex) when (ex is WebSocketException or OperationCanceledException or UriFormatException or ArgumentException)
+            catch (Exception ex) when (ex is OperationCanceledException or UriFormatException or ArgumentException)
             {
                 TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, nameof(StartPrivateStream), LoggingLevel.Error, this.Configuration.ConnectionName);
-                socket.Dispose();
-                stop.Dispose();
-                return;
+                this.StopPrivateStream();
             }
-            this.privateSocket = socket;
-            this.privateStop = stop;
-            Task.Run(() => this.ReadPrivate(socket, stop.Token));
         }
 
         internal void StopPrivateStream()
         {
-            this.privateStop?.Cancel();
-            this.privateSocket?.Abort();
-            this.privateSocket?.Dispose();
-            this.privateStop?.Dispose();
+            this.privateSocket?.Disconnect();
             this.privateSocket = null;
-            this.privateStop = null;
         }
 
-        private void SendPrivate(ClientWebSocket socket, JObject message, CancellationToken token)
+        /// <summary>The private stream's socket: the part's client (pings, pongs, ordered delivery) with its send open to the account's requests.</summary>
+        private sealed class WooXPrivateStream : WooXWebSocketClient
         {
-            lock (socket)
-                socket.SendAsync(Encoding.UTF8.GetBytes(message.ToString(Formatting.None)), WebSocketMessageType.Text, true, token).GetAwaiter().GetResult();
+            internal WooXPrivateStream(string url) : base(url) { }
+
+            internal void Request(JObject message) => this.Send(message);
         }
 
-        private async Task ReadPrivate(ClientWebSocket socket, CancellationToken token)
+        /// <summary>Hands a topic's data to the topic's handlers.</summary>
+        private void OnPrivateMessage(JObject message)
         {
-            var buffer = new byte[16384];
-            var text = new StringBuilder();
-            try
-            {
-                while (!token.IsCancellationRequested && socket.State == WebSocketState.Open)
-                {
-                    var result = await socket.ReceiveAsync(buffer, token);
-                    if (result.MessageType == WebSocketMessageType.Close)
-                        break;
-                    text.Append(Encoding.UTF8.GetString(buffer, 0, result.Count));
-                    if (!result.EndOfMessage)
-                        continue;
-                    var message = text.ToString();
-                    text.Clear();
-                    try
-                    {
-                        this.OnPrivateMessage(socket, JObject.Parse(message), token);
-                    }
-                    catch (Exception ex) when (ex is JsonException or InvalidOperationException or ArgumentException)
-                    {
-                        TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, nameof(ReadPrivate), LoggingLevel.Error, this.Configuration.ConnectionName);
-                    }
-                }
-            }
-            catch (Exception ex) when (ex is WebSocketException or OperationCanceledException or ObjectDisposedException)
-            {
-            }
-        }
-
-        /// <summary>Answers the server's ping; hands a topic's data to the topic's handlers.</summary>
-        private void OnPrivateMessage(ClientWebSocket socket, JObject message, CancellationToken token)
-        {
-            if ((string)message["event"] == "ping")
-            {
-                this.SendPrivate(socket, new JObject { ["event"] = "pong" }, token);
-                return;
-            }
             var data = message["data"] as JObject;
             if (data == null)
                 return;

@@ -7,6 +7,7 @@ using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 using WebSocket4Net;
+using WooXVendor.Models;
 
 namespace WooXVendor;
 
@@ -124,7 +125,7 @@ internal class WooXWebSocketClient
 
     private void OnClosed(object sender, EventArgs e)
     {
-        Core.Instance.Loggers.Log(a.ab.넁() + url + a.ab.넏(), LoggingLevel.System, a.ab.낒());
+        TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(a.ab.넁() + url + a.ab.넏(), LoggingLevel.System, a.ab.낒());
     }
 
     private void OnError(object sender, SuperSocket.ClientEngine.ErrorEventArgs e)
@@ -150,7 +151,7 @@ internal class WooXWebSocketClient
         }
         catch (Exception ex)
         {
-            Core.Instance.Loggers.Log(ex, a.ab.냪(), LoggingLevel.System, a.ab.낒());
+            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, a.ab.냪(), LoggingLevel.System, a.ab.낒());
         }
     }
 
@@ -160,7 +161,7 @@ internal class WooXWebSocketClient
 
     private void OnOpened(object sender, EventArgs e)
     {
-        Core.Instance.Loggers.Log(a.ab.냟() + url + a.ab.넑(), LoggingLevel.System, a.ab.낒());
+        TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(a.ab.냟() + url + a.ab.넑(), LoggingLevel.System, a.ab.낒());
     }
 
     private void OnPingTimer(object state)
