@@ -156,6 +156,14 @@ namespace MelviRio
         /// </summary>
         internal void Disconnect()
         {
+            if (_pingTimer != null)
+            {
+                // The timer is stopped and disposed, so pings cannot resume on this instance after
+                // Disconnect.
+                _pingTimer.Change(-1, -1);
+                _pingTimer.Dispose();
+            }
+
             if (_wss != null)
             {
                 _wss.DataReceived -= Wss_OnDataReceived;
@@ -164,14 +172,6 @@ namespace MelviRio
                 // Handlers are detached first so a late close or error during shutdown does not
                 // reach this instance.
                 _wss.CloseAsync();
-            }
-
-            if (_pingTimer != null)
-            {
-                // The timer is stopped and disposed, so pings cannot resume on this instance after
-                // Disconnect.
-                _pingTimer.Change(-1, -1);
-                _pingTimer.Dispose();
             }
         }
 
