@@ -112,7 +112,7 @@ public class ForwardCurvePanelViewTests
         return panel;
     }
 
-    /// <summary>The root's price curve on the chart (the visible price line, tagged with its root), once it holds count points.</summary>
+    /// <summary>The root's price curve on the chart (the visible price line, tagged with its root), once it holds count placed points.</summary>
     private static List<EvnorixXYSeriesData> Curve(ForwardCurvePanel.ForwardCurvePanel panel, int count)
     {
         var chart = (ForwardCurveChart)Field(panel, "forwardCurveChart");
@@ -121,7 +121,7 @@ public class ForwardCurvePanelViewTests
             panel.OnAsyncTimer();
             var curve = chart.MainWindow.Renderers.OfType<ForwardCurveEvnorixStyledLineRenderer>().Where(r => r.Visible)
                 .Select(r => r.Series).OfType<ForwardCurveEvnorixChartXYSeries>().FirstOrDefault(s => s.Tag != null);
-            if (curve != null && curve.data.Count == count && curve.data.All(d => !double.IsNaN(d.y)))
+            if (curve != null && curve.data.Count == count && curve.data.All(d => !double.IsNaN(d.y) && d.x >= 0))
             {
                 panel.OnAsyncTimer(); // the tick that charted a reload may have filled the table before the reload ended
                 return curve.data;
