@@ -31,11 +31,18 @@ public sealed class QUAREVIAFixture : IDisposable
         var messages = new ConcurrentQueue<Message>();
         vendor.NewMessage += (_, e) => messages.Enqueue(e.Message);
 
-        var socket = new WebSocket4Net.WebSocket(Vendor.WebSocketUrl);
+        // WebSocket4Net now and then never opens a loopback socket: a socket that has not opened in 10 s is replaced.
+        WebSocket4Net.WebSocket socket = null;
+        for (var attempt = 0; attempt < 3 && socket?.State != WebSocket4Net.WebSocketState.Open; attempt++)
+        {
+            socket?.Close();
+            socket = new WebSocket4Net.WebSocket(Vendor.WebSocketUrl);
+            socket.Open();
+            SpinWait.SpinUntil(() => socket.State == WebSocket4Net.WebSocketState.Open, 10000);
+        }
+        Assert.Equal(WebSocket4Net.WebSocketState.Open, socket.State);
         socket.DataReceived += (EventHandler<WebSocket4Net.DataReceivedEventArgs>)Delegate.CreateDelegate(
             typeof(EventHandler<WebSocket4Net.DataReceivedEventArgs>), vendor, typeof(Vendor).GetMethod("WebSocketStream_DataReceived", Private));
-        socket.Open();
-        Assert.True(SpinWait.SpinUntil(() => socket.State == WebSocket4Net.WebSocketState.Open, 30000));
         typeof(Vendor).GetField("webSocketStream", Private).SetValue(vendor, socket);
 
         var logon = new WebAPI2.ClientMsg
