@@ -61,6 +61,8 @@ namespace HuobiGlobalFullVendor
         public virtual string OpenOrdersPath => PrivatePathPrefix + "openorders";
         public virtual string PlaceOrderPath => PrivatePathPrefix + "order";
         public virtual string CancelOrderPath => PrivatePathPrefix + "cancel";
+        /// <summary>The order-history route, where a part client names it (the futures market's none: null).</summary>
+        public virtual string HistoryOrdersPath => null;
 
         /// <summary>The body name of the instrument in a derivative cancel or open-orders request (the part's contract code field).</summary>
         public virtual string OrderKeyParameter => global::a.az.낭냴();
@@ -170,6 +172,7 @@ namespace HuobiGlobalFullVendor
         public override string OpenOrdersPath => global::a.az.낭낚();
         public override string PlaceOrderPath => global::a.az.낭낲();
         public override string CancelOrderPath => global::a.az.낭낢();
+        public override string HistoryOrdersPath => global::a.az.낭냪();
     }
 
     internal class HuobiApiiConnection : HuobiConnectionBase
@@ -183,6 +186,7 @@ namespace HuobiGlobalFullVendor
         public override string OpenOrdersPath => global::a.az.낭넉();
         public override string PlaceOrderPath => global::a.az.낭낝();
         public override string CancelOrderPath => global::a.az.낭낹();
+        public override string HistoryOrdersPath => global::a.az.낭냥();
     }
 
     /// <summary>The spot connection with the keys: signed private REST requests (the base's SendSigned).</summary>

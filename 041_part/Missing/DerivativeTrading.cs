@@ -76,25 +76,83 @@ namespace HuobiGlobalFullVendor
                 var data = PrivatePost(Connection.OpenOrdersPath, new Dictionary<string, object> { [Connection.OrderKeyParameter] = key }, token);
                 foreach (var item in data?["orders"] ?? new JArray())
                 {
-                    var order = new MessageOpenOrder((string)item["contract_code"])
-                    {
-                        OrderId = (string)item["order_id_str"] ?? (string)item["order_id"],
-                        AccountId = DerivativeAccountId,
-                        OrderTypeId = (string)item["order_price_type"] == "limit" ? OrderType.Limit : OrderType.Market,
-                        Side = (string)item["direction"] == "buy" ? Side.Buy : Side.Sell,
-                        Price = (double)item["price"],
-                        TotalQuantity = (double)item["volume"],
-                        FilledQuantity = (double?)item["trade_volume"] ?? 0,
-                        Status = (double?)item["trade_volume"] > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
-                        OriginalStatus = (string)item["status"],
-                        TimeInForce = TimeInForce.GTC,
-                        LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created_at"]).UtcDateTime
-                    };
+                    var order = CreateDerivativeOrder(new MessageOpenOrder((string)item["contract_code"]), item);
                     orderSymbols[order.OrderId] = order.SymbolId;
                     result.Add(order);
                 }
             }
 
+            return result;
+        }
+
+        private static T CreateDerivativeOrder<T>(T order, JToken item) where T : MessageOpenOrder
+        {
+            order.OrderId = (string)item["order_id_str"] ?? (string)item["order_id"];
+            order.AccountId = DerivativeAccountId;
+            order.OrderTypeId = (string)item["order_price_type"] == "limit" ? OrderType.Limit : OrderType.Market;
+            order.Side = (string)item["direction"] == "buy" ? Side.Buy : Side.Sell;
+            order.Price = (double)item["price"];
+            order.TotalQuantity = (double)item["volume"];
+            order.FilledQuantity = (double?)item["trade_volume"] ?? 0;
+            order.Status = (double?)item["trade_volume"] > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
+            order.OriginalStatus = (string)item["status"];
+            order.TimeInForce = TimeInForce.GTC;
+            order.LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created_at"]).UtcDateTime;
+            return order;
+        }
+
+        /// <summary>
+        /// The market's orders of the range, as the part's derivatives vendor loads them: at most 90 days back, asked
+        /// per contract over whole days (50 a page), kept when created within From..To; an error is shown as a refusal
+        /// and what was loaded so far is returned.
+        /// </summary>
+        protected IList<MessageOrderHistory> LoadDerivativeOrdersHistory(OrdersHistoryRequestParameters parameters)
+        {
+            var result = new List<MessageOrderHistory>();
+            var now = Core.Instance.TimeUtils.DateTimeUtcNow;
+            if (Connection.HistoryOrdersPath == null || (now - parameters.To).TotalDays > 90)
+                return result;
+            var days = Math.Min(90, (int)Math.Ceiling((now - parameters.From).TotalDays));
+            try
+            {
+                foreach (var contract in instruments.Keys)
+                {
+                    for (short page = 1, pages = 1; page <= pages && !parameters.CancellationToken.IsCancellationRequested; page++)
+                    {
+                        var data = PrivatePost(Connection.HistoryOrdersPath, new Dictionary<string, object>
+                        {
+                            [global::a.az.낭남()] = 50,
+                            [global::a.az.낭낽()] = 0,
+                            [global::a.az.낭넁()] = 0,
+                            [global::a.az.낭넏()] = global::a.az.낭냧(),
+                            [global::a.az.낭냵()] = days,
+                            [global::a.az.낭냴()] = contract,
+                            [global::a.az.낭낺()] = page
+                        }, parameters.CancellationToken)?.ToObject<global::낰.OrdersPage<JToken>>();
+                        pages = data?.TotalPage ?? 0;
+                        foreach (var item in data?.Items ?? Array.Empty<JToken>())
+                        {
+                            var order = CreateDerivativeOrder(new MessageOrderHistory((string)item["contract_code"]), item);
+                            if (order.LastUpdateTime < parameters.From || order.LastUpdateTime > parameters.To)
+                                continue;
+                            // the part's ToOrderStatus
+                            order.Status = item["status"].ToObject<HoubiGlobalDirevativeOrderStatus>() switch
+                            {
+                                HoubiGlobalDirevativeOrderStatus.PartiallyMatched => OrderStatus.PartiallyFilled,
+                                HoubiGlobalDirevativeOrderStatus.FullyMatched => OrderStatus.Filled,
+                                HoubiGlobalDirevativeOrderStatus.CancelledWithPartiallyMatched or HoubiGlobalDirevativeOrderStatus.Cancelled
+                                    or HoubiGlobalDirevativeOrderStatus.Cancelling => OrderStatus.Cancelled,
+                                _ => OrderStatus.Opened
+                            };
+                            result.Add(order);
+                        }
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                PushMessage(MessageDealTicket.CreateRefuseDealTicket(ex.Message));
+            }
             return result;
         }
 

@@ -174,6 +174,11 @@ namespace HuobiGlobalFullVendor
             ? connected.SelectMany(c => c.GetTrades(parameters) ?? new List<MessageTrade>()).ToList()
             : new List<MessageTrade>();
 
+        /// <summary>The connectors' orders of the range, when the "LoadUserOrdersHistory" option is on (as the part's AggregateVendor).</summary>
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => Options.LoadUserOrdersHistory
+            ? connected.SelectMany(c => c.GetOrdersHistory(parameters) ?? new List<MessageOrderHistory>()).ToList()
+            : new List<MessageOrderHistory>();
+
         public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) =>
             Owner(parameters.SymbolId)?.ModifyOrder(parameters) ?? TradingOperationResult.CreateError(0, loc._("Symbol not found"));
 

@@ -41,6 +41,18 @@ namespace a
         internal static string 낭냴() => "{낭냴}";
         internal static string 낭낕() => "{낭낕}";
         internal static string 낭냖() => "{낭냖}";
+
+        // the order-history routes (margin-mode, single-margin) and the fields both send: page size, trade type, the
+        // second zero filter, the fixed field and its value, the day count, the page index
+        internal static string 낭냪() => "{낭냪}";
+        internal static string 낭냥() => "{낭냥}";
+        internal static string 낭남() => "{낭남}";
+        internal static string 낭낽() => "{낭낽}";
+        internal static string 낭넁() => "{낭넁}";
+        internal static string 낭넏() => "{낭넏}";
+        internal static string 낭냧() => "{낭냧}";
+        internal static string 낭냵() => "{낭냵}";
+        internal static string 낭낺() => "{낭낺}";
     }
 }
 

@@ -291,6 +291,7 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => LoadDerivativeOrdersHistory(parameters);
     }
 
     internal class HuobiSwapTradingConnector : HuobiSwapConnector
@@ -304,6 +305,7 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => LoadDerivativeOrdersHistory(parameters);
     }
 
     internal class HuobiSwapReverseTradingConnector : HuobiSwapReverseConnector
@@ -317,5 +319,6 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => PlaceDerivativeOrder(parameters);
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => LoadDerivativeOrdersHistory(parameters);
     }
 }

@@ -5,15 +5,15 @@
 // are worked: a fill of a resting limit order (Fill) moves its funds, adds a match result and pushes a "trade" event;
 // a cancel (REST or the exchange's own, ExchangeCancel) pushes a "cancellation". The derivative markets' signed
 // private routes (POST, JSON body) under /api/v1/contract_, /linear-swap-api/v1/swap_ and /swap-api/v1/swap_:
-// account_info, position_info, openorders, order, cancel. Margin accounts per coin (futures) or per contract (swaps)
-// hold a balance; a limit order freezes its margin and rests; an "opponent" (market) order fills at the contract's
-// last trade price into a long or short position; a close order reduces the position and books its profit; the
-// leverage must be the held position's.
+// account_info, position_info, openorders, order, cancel, hisorders (paged, over the last create_date days). Margin
+// accounts per coin (futures) or per contract (swaps) hold a balance; a limit order freezes its margin and rests; an
+// "opponent" (market) order fills at the contract's last trade price into a long or short position; a close order
+// reduces the position and books its profit; the leverage must be the held position's.
 // The vendor's code names some of these through the part's hidden-string accessors, which return markers made from
 // their names ("{낭낟}", "{SignatureMethodValue}"...). As with SignatureSeparator, the server answers them too: the
-// marker routes of the linear swaps (all five) and the coin-margined swaps (open orders, place, cancel), the marker
-// body fields (contract code, order id, lever rate), and a sign-in whose parameter names, method and values are
-// markers.
+// marker routes of the linear swaps (all six) and the coin-margined swaps (open orders, place, cancel, history), the
+// marker body fields (contract code, order id, lever rate, page size and index, trade type, days), and a sign-in
+// whose parameter names, method and values are markers.
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
@@ -43,7 +43,9 @@ public sealed partial class HuobiTestServer
         ["/{낭낢}"] = ("linear", "cancel"),
         ["/{낭넉}"] = ("inverse", "openorders"),
         ["/{낭낝}"] = ("inverse", "order"),
-        ["/{낭낹}"] = ("inverse", "cancel")
+        ["/{낭낹}"] = ("inverse", "cancel"),
+        ["/{낭냪}"] = ("linear", "hisorders"),
+        ["/{낭냥}"] = ("inverse", "hisorders")
     };
 
     /// <summary>The derivative body fields as the vendor names them through the part's hidden accessors (markers).</summary>
@@ -51,7 +53,11 @@ public sealed partial class HuobiTestServer
     {
         ["{낭냴}"] = "contract_code",
         ["{낭낕}"] = "order_id",
-        ["{낭냖}"] = "lever_rate"
+        ["{낭냖}"] = "lever_rate",
+        ["{낭남}"] = "page_size",
+        ["{낭낽}"] = "trade_type",
+        ["{낭냵}"] = "create_date",
+        ["{낭낺}"] = "page_index"
     };
 
     /// <summary>The spot sign-in's names and values: plain, or the markers of the part's Literals accessors.</summary>
@@ -292,6 +298,18 @@ public sealed partial class HuobiTestServer
                 var open = derivativeOrders.Values.Where(o => (string)o["market"] == market && (int)o["status"] == 3
                     && KeyOf(market, Contract(market, (string)o["contract_code"])) == key).Select(o => o.DeepClone()).ToArray();
                 return Ok(new JsonObject { ["orders"] = new JsonArray(open), ["total_page"] = 1, ["current_page"] = 1, ["total_size"] = open.Length });
+            case "hisorders":
+                // The contract's orders of the last create_date days, newest first, page_size a page.
+                var since = DateTimeOffset.UtcNow.AddDays(-((int?)body["create_date"] ?? 0)).ToUnixTimeMilliseconds();
+                var size = Math.Max(1, (int?)body["page_size"] ?? 20);
+                var all = derivativeOrders.Values.Where(o => (string)o["market"] == market && (string)o["contract_code"] == (string)body["contract_code"]
+                    && (long)o["created_at"] >= since).OrderByDescending(o => (long)o["order_id"]).ToArray();
+                var index = Math.Max(1, (int?)body["page_index"] ?? 1);
+                return Ok(new JsonObject
+                {
+                    ["orders"] = new JsonArray(all.Skip((index - 1) * size).Take(size).Select(o => o.DeepClone()).ToArray()),
+                    ["total_page"] = (all.Length + size - 1) / size, ["current_page"] = index, ["total_size"] = all.Length
+                });
             case "order":
                 return DerivativePlace(market, body);
             case "cancel":

@@ -11,9 +11,12 @@ public sealed partial class HuobiVendorTests
     private static readonly string Separator = global::HuobiGlobalVendor.ProtectedStrings.SignatureSeparator();
 
     /// <summary>The composite advanced mode builds for the derivative markets, from the same builders.</summary>
-    private static HuobiTradingConnectors BuildDerivatives() => new(new ConnectionOptions { DerivativeAccountName = "Derivatives" },
+    private static HuobiTradingConnectors BuildDerivatives(bool ordersHistory = false) => new(new ConnectionOptions { DerivativeAccountName = "Derivatives", LoadUserOrdersHistory = ordersHistory },
         new HuobiFuturesTradingConnector(new HuobiTradingApifConnection(Settings.FuturesURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))),
         new HuobiSwapTradingConnector(new HuobiTradingApisConnection(Settings.SwapLinearURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))));
+
+    private static HuobiTradingConnectors BuildReverse(bool ordersHistory) => new(new ConnectionOptions { LoadUserOrdersHistory = ordersHistory },
+        new HuobiSwapReverseTradingConnector(new HuobiTradingApiiConnection(Settings.SwapInverseURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))));
 
     private static PlaceOrderRequestParameters Order(string symbol, Side side, string type, double quantity, double price = double.NaN) => new()
     {
@@ -131,6 +134,58 @@ public sealed partial class HuobiVendorTests
         finally
         {
             vendor.Disconnect();
+        }
+    }
+
+    private static OrdersHistoryRequestParameters LastMinutes() => new()
+    {
+        From = DateTime.UtcNow.AddMinutes(-1), To = DateTime.UtcNow.AddMinutes(1), CancellationToken = CancellationToken.None
+    };
+
+    [Fact]
+    public void Derivatives_OrdersHistory_HoldsCancelledAndFilledOrders()
+    {
+        // Orders history of a linear swap over the part's history route: a cancelled limit and a filled market order.
+        fixture.Server.SetMargin("linear", "BTC-USDT", 1000);
+        var (vendor, _) = Connected(BuildDerivatives(ordersHistory: true));
+        try
+        {
+            var limit = vendor.PlaceOrder(Order("BTC-USDT", Side.Sell, OrderType.Limit, 2, 150));
+            vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = limit.OrderId, CancellationToken = CancellationToken.None });
+            fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 100, 1);
+            var market = vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Market, 1));
+
+            var history = vendor.GetOrdersHistory(LastMinutes()).ToDictionary(o => o.OrderId);
+            Assert.Equal((OrderStatus.Cancelled, Side.Sell, 150d, 2d), (history[limit.OrderId].Status, history[limit.OrderId].Side, history[limit.OrderId].Price, history[limit.OrderId].TotalQuantity));
+            Assert.Equal((OrderStatus.Filled, "BTC-USDT", "{냉}"), (history[market.OrderId].Status, history[market.OrderId].SymbolId, history[market.OrderId].AccountId));
+        }
+        finally
+        {
+            foreach (var position in vendor.GetPositions(CancellationToken.None))
+                vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None });
+            vendor.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void Derivatives_OrdersHistory_ReadsEveryPage_AndOnlyWhenTheOptionIsOn()
+    {
+        // The route answers 50 orders a page: the 51st is on the second page. With the option off nothing is loaded.
+        fixture.Server.SetMargin("inverse", "BTC-USD", 1000);
+        var (vendor, _) = Connected(BuildReverse(ordersHistory: true));
+        var (without, _) = Connected(BuildReverse(ordersHistory: false));
+        try
+        {
+            var placed = Enumerable.Range(0, 51).Select(_ => vendor.PlaceOrder(Order("BTC-USD", Side.Buy, OrderType.Limit, 1, 50)).OrderId).ToList();
+            Assert.Equal(placed.OrderBy(id => id), vendor.GetOrdersHistory(LastMinutes()).Select(o => o.OrderId).OrderBy(id => id));
+            Assert.Empty(without.GetOrdersHistory(LastMinutes()));
+        }
+        finally
+        {
+            foreach (var order in vendor.GetPendingOrders(CancellationToken.None))
+                vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = order.OrderId, CancellationToken = CancellationToken.None });
+            vendor.Disconnect();
+            without.Disconnect();
         }
     }
 }
