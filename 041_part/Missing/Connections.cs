@@ -61,8 +61,9 @@ namespace HuobiGlobalFullVendor
         public virtual string OpenOrdersPath => PrivatePathPrefix + "openorders";
         public virtual string PlaceOrderPath => PrivatePathPrefix + "order";
         public virtual string CancelOrderPath => PrivatePathPrefix + "cancel";
-        /// <summary>The order-history route, where a part client names it (the futures market's none: null).</summary>
+        /// <summary>The order-history and fills routes, where a part client names them (the futures market's none: null).</summary>
         public virtual string HistoryOrdersPath => null;
+        public virtual string FillsPath => null;
 
         /// <summary>The body name of the instrument in a derivative cancel or open-orders request (the part's contract code field).</summary>
         public virtual string OrderKeyParameter => global::a.az.낭냴();
@@ -173,6 +174,7 @@ namespace HuobiGlobalFullVendor
         public override string PlaceOrderPath => global::a.az.낭낲();
         public override string CancelOrderPath => global::a.az.낭낢();
         public override string HistoryOrdersPath => global::a.az.낭냪();
+        public override string FillsPath => global::a.az.낭냚();
     }
 
     internal class HuobiApiiConnection : HuobiConnectionBase
@@ -187,6 +189,7 @@ namespace HuobiGlobalFullVendor
         public override string PlaceOrderPath => global::a.az.낭낝();
         public override string CancelOrderPath => global::a.az.낭낹();
         public override string HistoryOrdersPath => global::a.az.낭냥();
+        public override string FillsPath => global::a.az.낭낼();
     }
 
     /// <summary>The spot connection with the keys: signed private REST requests (the base's SendSigned).</summary>

@@ -101,6 +101,72 @@ namespace HuobiGlobalFullVendor
             return order;
         }
 
+        /// <summary>The whole days back to From the part's derivatives vendor asks for (at most 90); -1 when To is older.</summary>
+        private static int HistoryDays(DateTime from, DateTime to)
+        {
+            var now = Core.Instance.TimeUtils.DateTimeUtcNow;
+            return (now - to).TotalDays > 90 ? -1 : Math.Min(90, (int)Math.Ceiling((now - from).TotalDays));
+        }
+
+        /// <summary>Every page (50 a page) of a history route for each contract of the market.</summary>
+        private IEnumerable<JToken> HistoryItems<TPage>(string route, Dictionary<string, object> fields, CancellationToken token) where TPage : global::낰.PagedData<JToken>
+        {
+            foreach (var contract in instruments.Keys)
+            {
+                for (short page = 1, pages = 1; page <= pages && !token.IsCancellationRequested; page++)
+                {
+                    var data = PrivatePost(route, new Dictionary<string, object>(fields)
+                    {
+                        [global::a.az.낭남()] = 50,
+                        [global::a.az.낭냴()] = contract,
+                        [global::a.az.낭낺()] = page
+                    }, token)?.ToObject<TPage>();
+                    pages = data?.TotalPage ?? 0;
+                    foreach (var item in data?.Items ?? Array.Empty<JToken>())
+                        yield return item;
+                }
+            }
+        }
+
+        /// <summary>
+        /// The market's fills of the range (all transaction types), as the part's derivatives vendor loads them; the
+        /// part's DerivativeTrade reads each. An error is shown as a refusal and what was loaded so far is returned.
+        /// </summary>
+        protected IList<MessageTrade> LoadDerivativeTrades(TradesHistoryRequestParameters parameters)
+        {
+            var result = new List<MessageTrade>();
+            var days = HistoryDays(parameters.From, parameters.To);
+            if (Connection.FillsPath == null || days < 0)
+                return result;
+            try
+            {
+                var fields = new Dictionary<string, object> { [global::a.az.낭낽()] = (int)HoubiGlobalDirevativeTradeTransactionType.All, [global::a.az.낭냵()] = days };
+                foreach (var item in HistoryItems<global::낰.TradesPage<JToken>>(Connection.FillsPath, fields, parameters.CancellationToken))
+                {
+                    var trade = item.ToObject<global::낰.DerivativeTrade>();
+                    if (trade.CreateTime < parameters.From || trade.CreateTime > parameters.To)
+                        continue;
+                    result.Add(new MessageTrade
+                    {
+                        AccountId = DerivativeAccountId,
+                        Price = trade.Price,
+                        OrderId = (string)item["order_id_str"] ?? (string)item["order_id"],
+                        Side = (string)item["direction"] == "buy" ? Side.Buy : Side.Sell,
+                        SymbolId = (string)item["contract_code"],
+                        Quantity = trade.Volume,
+                        DateTime = trade.CreateTime,
+                        TradeId = trade.TradeId,
+                        Fee = new PnLItem { AssetID = trade.FeeAsset?.ToUpperInvariant(), Value = trade.Fee }
+                    });
+                }
+            }
+            catch (Exception ex)
+            {
+                PushMessage(MessageDealTicket.CreateRefuseDealTicket(ex.Message));
+            }
+            return result;
+        }
+
         /// <summary>
         /// The market's orders of the range, as the part's derivatives vendor loads them: at most 90 days back, asked
         /// per contract over whole days (50 a page), kept when created within From..To; an error is shown as a refusal
@@ -109,44 +175,33 @@ namespace HuobiGlobalFullVendor
         protected IList<MessageOrderHistory> LoadDerivativeOrdersHistory(OrdersHistoryRequestParameters parameters)
         {
             var result = new List<MessageOrderHistory>();
-            var now = Core.Instance.TimeUtils.DateTimeUtcNow;
-            if (Connection.HistoryOrdersPath == null || (now - parameters.To).TotalDays > 90)
+            var days = HistoryDays(parameters.From, parameters.To);
+            if (Connection.HistoryOrdersPath == null || days < 0)
                 return result;
-            var days = Math.Min(90, (int)Math.Ceiling((now - parameters.From).TotalDays));
             try
             {
-                foreach (var contract in instruments.Keys)
+                var fields = new Dictionary<string, object>
                 {
-                    for (short page = 1, pages = 1; page <= pages && !parameters.CancellationToken.IsCancellationRequested; page++)
+                    [global::a.az.낭낽()] = 0,
+                    [global::a.az.낭넁()] = 0,
+                    [global::a.az.낭넏()] = global::a.az.낭냧(),
+                    [global::a.az.낭냵()] = days
+                };
+                foreach (var item in HistoryItems<global::낰.OrdersPage<JToken>>(Connection.HistoryOrdersPath, fields, parameters.CancellationToken))
+                {
+                    var order = CreateDerivativeOrder(new MessageOrderHistory((string)item["contract_code"]), item);
+                    if (order.LastUpdateTime < parameters.From || order.LastUpdateTime > parameters.To)
+                        continue;
+                    // the part's ToOrderStatus
+                    order.Status = item["status"].ToObject<HoubiGlobalDirevativeOrderStatus>() switch
                     {
-                        var data = PrivatePost(Connection.HistoryOrdersPath, new Dictionary<string, object>
-                        {
-                            [global::a.az.낭남()] = 50,
-                            [global::a.az.낭낽()] = 0,
-                            [global::a.az.낭넁()] = 0,
-                            [global::a.az.낭넏()] = global::a.az.낭냧(),
-                            [global::a.az.낭냵()] = days,
-                            [global::a.az.낭냴()] = contract,
-                            [global::a.az.낭낺()] = page
-                        }, parameters.CancellationToken)?.ToObject<global::낰.OrdersPage<JToken>>();
-                        pages = data?.TotalPage ?? 0;
-                        foreach (var item in data?.Items ?? Array.Empty<JToken>())
-                        {
-                            var order = CreateDerivativeOrder(new MessageOrderHistory((string)item["contract_code"]), item);
-                            if (order.LastUpdateTime < parameters.From || order.LastUpdateTime > parameters.To)
-                                continue;
-                            // the part's ToOrderStatus
-                            order.Status = item["status"].ToObject<HoubiGlobalDirevativeOrderStatus>() switch
-                            {
-                                HoubiGlobalDirevativeOrderStatus.PartiallyMatched => OrderStatus.PartiallyFilled,
-                                HoubiGlobalDirevativeOrderStatus.FullyMatched => OrderStatus.Filled,
-                                HoubiGlobalDirevativeOrderStatus.CancelledWithPartiallyMatched or HoubiGlobalDirevativeOrderStatus.Cancelled
-                                    or HoubiGlobalDirevativeOrderStatus.Cancelling => OrderStatus.Cancelled,
-                                _ => OrderStatus.Opened
-                            };
-                            result.Add(order);
-                        }
-                    }
+                        HoubiGlobalDirevativeOrderStatus.PartiallyMatched => OrderStatus.PartiallyFilled,
+                        HoubiGlobalDirevativeOrderStatus.FullyMatched => OrderStatus.Filled,
+                        HoubiGlobalDirevativeOrderStatus.CancelledWithPartiallyMatched or HoubiGlobalDirevativeOrderStatus.Cancelled
+                            or HoubiGlobalDirevativeOrderStatus.Cancelling => OrderStatus.Cancelled,
+                        _ => OrderStatus.Opened
+                    };
+                    result.Add(order);
                 }
             }
             catch (Exception ex)

@@ -46,6 +46,9 @@ namespace a
         // second zero filter, the fixed field and its value, the day count, the page index
         internal static string 낭냪() => "{낭냪}";
         internal static string 낭냥() => "{낭냥}";
+        // the fills routes (margin-mode, single-margin)
+        internal static string 낭냚() => "{낭냚}";
+        internal static string 낭낼() => "{낭낼}";
         internal static string 낭남() => "{낭남}";
         internal static string 낭낽() => "{낭낽}";
         internal static string 낭넁() => "{낭넁}";

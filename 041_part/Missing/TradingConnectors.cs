@@ -292,6 +292,7 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
         public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => LoadDerivativeOrdersHistory(parameters);
+        public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => LoadDerivativeTrades(parameters);
     }
 
     internal class HuobiSwapTradingConnector : HuobiSwapConnector
@@ -306,6 +307,7 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
         public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => LoadDerivativeOrdersHistory(parameters);
+        public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => LoadDerivativeTrades(parameters);
     }
 
     internal class HuobiSwapReverseTradingConnector : HuobiSwapReverseConnector
@@ -320,5 +322,6 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => CancelDerivativeOrder(parameters);
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => CloseDerivativePosition(parameters);
         public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => LoadDerivativeOrdersHistory(parameters);
+        public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => LoadDerivativeTrades(parameters);
     }
 }

@@ -5,13 +5,14 @@
 // are worked: a fill of a resting limit order (Fill) moves its funds, adds a match result and pushes a "trade" event;
 // a cancel (REST or the exchange's own, ExchangeCancel) pushes a "cancellation". The derivative markets' signed
 // private routes (POST, JSON body) under /api/v1/contract_, /linear-swap-api/v1/swap_ and /swap-api/v1/swap_:
-// account_info, position_info, openorders, order, cancel, hisorders (paged, over the last create_date days). Margin
-// accounts per coin (futures) or per contract (swaps) hold a balance; a limit order freezes its margin and rests; an
-// "opponent" (market) order fills at the contract's last trade price into a long or short position; a close order
-// reduces the position and books its profit; the leverage must be the held position's.
+// account_info, position_info, openorders, order, cancel, hisorders and matchresults (paged, over the last create_date
+// days; a filled order is one fill). Margin accounts per coin (futures) or per contract (swaps) hold a balance; a
+// limit order freezes its margin and rests; an "opponent" (market) order fills at the contract's last trade price into
+// a long or short position; a close order reduces the position and books its profit; the leverage must be the held
+// position's.
 // The vendor's code names some of these through the part's hidden-string accessors, which return markers made from
 // their names ("{낭낟}", "{SignatureMethodValue}"...). As with SignatureSeparator, the server answers them too: the
-// marker routes of the linear swaps (all six) and the coin-margined swaps (open orders, place, cancel, history), the
+// marker routes of the linear swaps (all seven) and the coin-margined swaps (open orders, place, cancel, histories), the
 // marker body fields (contract code, order id, lever rate, page size and index, trade type, days), and a sign-in
 // whose parameter names, method and values are markers.
 using System.Globalization;
@@ -45,7 +46,9 @@ public sealed partial class HuobiTestServer
         ["/{낭낝}"] = ("inverse", "order"),
         ["/{낭낹}"] = ("inverse", "cancel"),
         ["/{낭냪}"] = ("linear", "hisorders"),
-        ["/{낭냥}"] = ("inverse", "hisorders")
+        ["/{낭냥}"] = ("inverse", "hisorders"),
+        ["/{낭냚}"] = ("linear", "matchresults"),
+        ["/{낭낼}"] = ("inverse", "matchresults")
     };
 
     /// <summary>The derivative body fields as the vendor names them through the part's hidden accessors (markers).</summary>
@@ -299,23 +302,37 @@ public sealed partial class HuobiTestServer
                     && KeyOf(market, Contract(market, (string)o["contract_code"])) == key).Select(o => o.DeepClone()).ToArray();
                 return Ok(new JsonObject { ["orders"] = new JsonArray(open), ["total_page"] = 1, ["current_page"] = 1, ["total_size"] = open.Length });
             case "hisorders":
-                // The contract's orders of the last create_date days, newest first, page_size a page.
-                var since = DateTimeOffset.UtcNow.AddDays(-((int?)body["create_date"] ?? 0)).ToUnixTimeMilliseconds();
-                var size = Math.Max(1, (int?)body["page_size"] ?? 20);
-                var all = derivativeOrders.Values.Where(o => (string)o["market"] == market && (string)o["contract_code"] == (string)body["contract_code"]
-                    && (long)o["created_at"] >= since).OrderByDescending(o => (long)o["order_id"]).ToArray();
-                var index = Math.Max(1, (int?)body["page_index"] ?? 1);
-                return Ok(new JsonObject
+                return Ok(HistoryPage(market, body, "orders", o => o.DeepClone()));
+            case "matchresults":
+                // A filled order's one fill, at its price (the server takes no fee).
+                return Ok(HistoryPage(market, body, "trades", o => (int)o["status"] == 6 ? new JsonObject
                 {
-                    ["orders"] = new JsonArray(all.Skip((index - 1) * size).Take(size).Select(o => o.DeepClone()).ToArray()),
-                    ["total_page"] = (all.Length + size - 1) / size, ["current_page"] = index, ["total_size"] = all.Length
-                });
+                    ["trade_id"] = (long)o["order_id"], ["order_id"] = (long)o["order_id"], ["order_id_str"] = (string)o["order_id_str"],
+                    ["contract_code"] = (string)o["contract_code"], ["direction"] = (string)o["direction"], ["offset"] = (string)o["offset"],
+                    ["trade_volume"] = (double)o["volume"], ["trade_price"] = (double)o["price"], ["trade_fee"] = 0,
+                    ["fee_asset"] = market == "linear" ? "USDT" : (string)o["symbol"], ["role"] = "taker", ["created_at"] = (long)o["created_at"]
+                } : null));
             case "order":
                 return DerivativePlace(market, body);
             case "cancel":
                 return DerivativeCancel(market, body);
         }
         return DerivativeError(1030, "route not found");
+    }
+
+    /// <summary>The contract's orders (or what select makes of them) of the last create_date days, newest first, a page of page_size.</summary>
+    private JsonObject HistoryPage(string market, JsonObject body, string name, Func<JsonObject, JsonNode> select)
+    {
+        var since = DateTimeOffset.UtcNow.AddDays(-((int?)body["create_date"] ?? 0)).ToUnixTimeMilliseconds();
+        var size = Math.Max(1, (int?)body["page_size"] ?? 20);
+        var all = derivativeOrders.Values.Where(o => (string)o["market"] == market && (string)o["contract_code"] == (string)body["contract_code"]
+            && (long)o["created_at"] >= since).OrderByDescending(o => (long)o["order_id"]).Select(select).Where(n => n != null).ToArray();
+        var index = Math.Max(1, (int?)body["page_index"] ?? 1);
+        return new JsonObject
+        {
+            [name] = new JsonArray(all.Skip((index - 1) * size).Take(size).ToArray()),
+            ["total_page"] = (all.Length + size - 1) / size, ["current_page"] = index, ["total_size"] = all.Length
+        };
     }
 
     private double ClosingVolume(string market, string contract, string direction) => derivativeOrders.Values

@@ -11,7 +11,8 @@ public sealed partial class HuobiVendorTests
     private static readonly string Separator = global::HuobiGlobalVendor.ProtectedStrings.SignatureSeparator();
 
     /// <summary>The composite advanced mode builds for the derivative markets, from the same builders.</summary>
-    private static HuobiTradingConnectors BuildDerivatives(bool ordersHistory = false) => new(new ConnectionOptions { DerivativeAccountName = "Derivatives", LoadUserOrdersHistory = ordersHistory },
+    private static HuobiTradingConnectors BuildDerivatives(bool ordersHistory = false, bool tradesHistory = false) => new(
+        new ConnectionOptions { DerivativeAccountName = "Derivatives", LoadUserOrdersHistory = ordersHistory, LoadUserTradesHistory = tradesHistory },
         new HuobiFuturesTradingConnector(new HuobiTradingApifConnection(Settings.FuturesURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))),
         new HuobiSwapTradingConnector(new HuobiTradingApisConnection(Settings.SwapLinearURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))));
 
@@ -186,6 +187,28 @@ public sealed partial class HuobiVendorTests
                 vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = order.OrderId, CancellationToken = CancellationToken.None });
             vendor.Disconnect();
             without.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void Derivatives_TradesHistory_HoldsAMarketOrdersFill()
+    {
+        // Fills of a linear swap over the part's fills route (the part's DerivativeTrade reads them) as the account's trades.
+        fixture.Server.SetMargin("linear", "BTC-USDT", 1000);
+        var (vendor, _) = Connected(BuildDerivatives(tradesHistory: true));
+        try
+        {
+            fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 102, 1);
+            var placed = vendor.PlaceOrder(Order("BTC-USDT", Side.Sell, OrderType.Market, 3));
+            var trade = vendor.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddMinutes(-1), To = DateTime.UtcNow.AddMinutes(1) })
+                .Single(t => t.OrderId == placed.OrderId);
+            Assert.Equal(("BTC-USDT", "{냉}", Side.Sell, 102d, 3d, "USDT"), (trade.SymbolId, trade.AccountId, trade.Side, trade.Price, trade.Quantity, trade.Fee.AssetID));
+        }
+        finally
+        {
+            foreach (var position in vendor.GetPositions(CancellationToken.None))
+                vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None });
+            vendor.Disconnect();
         }
     }
 }
