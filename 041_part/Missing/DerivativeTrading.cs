@@ -1,6 +1,7 @@
 // The derivative markets' trading in advanced mode, absent from the part (its derivative trading vendor and API
 // clients stand on absent obfuscated types; their REST members are empty defaults), written from the callers: the
-// composite HuobiTradingConnectors asks each connector for balances, positions, open orders, place, cancel and close;
+// composite HuobiTradingConnectors asks each connector for balances, positions, open orders, place, cancel, close and
+// the order and fills histories;
 // all of them belong to the one derivatives account the composite lists (as the part's AggregateVendor does). The
 // routes are the market's signed private REST API (all POST with a JSON body), named by the connection: where the
 // part's derivative REST clients name a route or the contract code and order id fields through their hidden accessors
