@@ -1,5 +1,6 @@
 // Stands in for the KuCoin spot and futures exchanges: the REST endpoints the 014 vendor calls (symbols, futures
-// contracts and klines, timestamp, klines, trade histories, bullet-public/private tokens, accounts, orders) and the WebSocket feed (welcome, ping/pong, topic
+// contracts (all, or one by /api/v1/contracts/{symbol}, with the funding of a perpetual: its rate and next funding time,
+// which moves on by its interval once passed) and klines, timestamp, klines, trade histories, bullet-public/private tokens, accounts, orders) and the WebSocket feed (welcome, ping/pong, topic
 // subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Each token has its own endpoint; only a connection
 // opened with a bullet-private token may subscribe the private topics, where the account's order changes are
 // pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange),
@@ -49,6 +50,7 @@ public sealed class KuCoinTestServer : LocalServer
     private readonly ConcurrentDictionary<(string Currency, string Type), (double Balance, double Holds)> accounts = new();
     private readonly ConcurrentDictionary<string, OrderRow> orders = new();
     private readonly ConcurrentDictionary<string, (double Equity, double Available, double OrderMargin, double Frozen)> wallets = new();
+    private readonly ConcurrentDictionary<string, (double Rate, DateTime Next, TimeSpan Interval)> funding = new();
     private readonly ConcurrentDictionary<WebSocketSession, ConcurrentDictionary<string, byte>> subscriptions = new();
     private long nextId;
 
@@ -71,6 +73,19 @@ public sealed class KuCoinTestServer : LocalServer
     public void AddContract(string symbol, string baseCurrency, string quoteCurrency, double multiplier, double lotSize, double tickSize, double maxOrderQty, DateTime? expire = null)
     {
         lock (contracts) contracts.Add(new ContractRow(symbol, baseCurrency, quoteCurrency, multiplier, lotSize, tickSize, maxOrderQty, expire));
+    }
+
+    /// <summary>Sets the funding of a perpetual contract: its rate, next funding time and funding interval.</summary>
+    public void SetFunding(string symbol, double rate, DateTime next, TimeSpan interval) => funding[symbol] = (rate, next, interval);
+
+    /// <summary>A contract's funding now: a funding time that has passed is settled and the next one is an interval later.</summary>
+    private (double Rate, DateTime Next, TimeSpan Interval)? Funding(string symbol)
+    {
+        if (!funding.TryGetValue(symbol, out var f))
+            return null;
+        while (f.Next <= DateTime.UtcNow)
+            f.Next += f.Interval;
+        return funding[symbol] = f;
     }
 
     /// <summary>A kline; for a futures contract the type is the granularity in minutes ("1").</summary>
@@ -166,12 +181,7 @@ public sealed class KuCoinTestServer : LocalServer
                     }).ToArray()));
             case ("GET", "/api/v1/contracts/active"):
                 lock (contracts)
-                    return Ok(new JsonArray(contracts.Select(c => (JsonNode)new JsonObject
-                    {
-                        ["symbol"] = c.Symbol, ["rootSymbol"] = c.Base, ["type"] = c.Expire == null ? "FFWCSX" : "FFICSX", ["baseCurrency"] = c.Base, ["quoteCurrency"] = c.Quote,
-                        ["multiplier"] = c.Multiplier, ["lotSize"] = c.LotSize, ["tickSize"] = c.TickSize, ["maxOrderQty"] = c.MaxOrderQty, ["isInverse"] = c.Multiplier < 0,
-                        ["expireDate"] = c.Expire == null ? null : new DateTimeOffset(c.Expire.Value).ToUnixTimeMilliseconds(), ["status"] = "Open", ["maxLeverage"] = 100
-                    }).ToArray()));
+                    return Ok(new JsonArray(contracts.Select(ContractJson).ToArray()));
             case ("GET", "/api/v1/kline/query"):
             {
                 long from = long.Parse(q.GetValueOrDefault("from", "0")), to = long.Parse(q.GetValueOrDefault("to", "0"));
@@ -205,6 +215,15 @@ public sealed class KuCoinTestServer : LocalServer
                         ["sequence"] = t.Sequence.ToString(), ["price"] = Num(t.Price), ["size"] = Num(t.Size), ["side"] = t.Side,
                         ["time"] = new DateTimeOffset(t.Time).ToUnixTimeMilliseconds() * 1_000_000
                     }).ToArray()));
+        }
+
+        if (r.Method == "GET" && r.Path.StartsWith("/api/v1/contracts/"))
+        {
+            lock (contracts)
+            {
+                var contract = contracts.FirstOrDefault(c => c.Symbol == r.Path["/api/v1/contracts/".Length..]);
+                return contract == null ? Fail(400, "100001", "contract not exist") : Ok(ContractJson(contract));
+            }
         }
 
         if (!r.Path.StartsWith("/api/v1/accounts") && !r.Path.StartsWith("/api/v1/orders") && r.Path != "/api/v1/positions" && r.Path != "/api/v1/account-overview")
@@ -270,6 +289,24 @@ public sealed class KuCoinTestServer : LocalServer
         }
 
         return Fail(404, "404000", "Not found");
+    }
+
+    private JsonNode ContractJson(ContractRow c)
+    {
+        var json = new JsonObject
+        {
+            ["symbol"] = c.Symbol, ["rootSymbol"] = c.Base, ["type"] = c.Expire == null ? "FFWCSX" : "FFICSX", ["baseCurrency"] = c.Base, ["quoteCurrency"] = c.Quote,
+            ["multiplier"] = c.Multiplier, ["lotSize"] = c.LotSize, ["tickSize"] = c.TickSize, ["maxOrderQty"] = c.MaxOrderQty, ["isInverse"] = c.Multiplier < 0,
+            ["expireDate"] = c.Expire == null ? null : new DateTimeOffset(c.Expire.Value).ToUnixTimeMilliseconds(), ["status"] = "Open", ["maxLeverage"] = 100
+        };
+        if (Funding(c.Symbol) is { } f)
+        {
+            json["fundingFeeRate"] = f.Rate;
+            json["nextFundingRateDateTime"] = new DateTimeOffset(f.Next).ToUnixTimeMilliseconds();
+            json["fundingRateGranularity"] = (long)f.Interval.TotalMilliseconds;
+        }
+
+        return json;
     }
 
     private static JsonNode OrderJson(OrderRow o) => new JsonObject

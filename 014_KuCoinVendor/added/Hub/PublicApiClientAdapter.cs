@@ -19,9 +19,10 @@ namespace KuCoinVendor.Hub
     /// feed through the bullet-public token (ticker → Quote, match → Last, level2Depth5 → DOMQuote), klines and
     /// recent trades for history, /api/v1/timestamp for ping. With the derivatives market's settings it also runs
     /// the futures market: contracts from /api/v1/contracts/active (FuturesContract), their own bullet-public feed
-    /// (tickerV2 → Quote, execution → Last, level2Depth5 → DOMQuote) and klines from /api/v1/kline/query.
+    /// (tickerV2 → Quote, execution → Last, level2Depth5 → DOMQuote) and klines from /api/v1/kline/query; the funding
+    /// of a perpetual contract with a quote subscription comes as day bars (PublicApiClientAdapter.Funding.cs).
     /// </summary>
-    internal class PublicApiClientAdapter : Vendor
+    internal partial class PublicApiClientAdapter : Vendor
     {
         protected readonly IClientSettings[] Settings;
         protected readonly KuCoinRestClient PublicRest;
@@ -53,7 +54,7 @@ namespace KuCoinVendor.Hub
 
             if (this.DerivativeRest != null)
             {
-                var contracts = this.DerivativeRest.Get<FuturesContract[]>("/api/v1/contracts/active", token, out var contractsError);
+                var contracts = this.DerivativeRest.Get<납.납낚[]>("/api/v1/contracts/active", token, out var contractsError);
                 if (!string.IsNullOrEmpty(contractsError))
                     return ConnectionResult.CreateFail(contractsError);
                 foreach (var c in contracts ?? [])
@@ -108,6 +109,7 @@ namespace KuCoinVendor.Hub
             this.Stream = null;
             this.DerivativeStream?.Dispose();
             this.DerivativeStream = null;
+            this.StopFunding();
             this.topics.Clear();
         }
 
@@ -193,7 +195,10 @@ namespace KuCoinVendor.Hub
         {
             var topic = this.Topic(parameters);
             if (topic != null && this.topics.AddOrUpdate(topic, 1, (_, n) => n + 1) == 1)
+            {
                 this.StreamOf(parameters.SymbolId)?.Subscribe(topic);
+                this.WatchFunding(parameters);
+            }
         }
 
         public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
@@ -205,6 +210,7 @@ namespace KuCoinVendor.Hub
             {
                 this.topics.TryRemove(topic, out _);
                 this.StreamOf(parameters.SymbolId)?.Unsubscribe(topic);
+                this.UnwatchFunding(parameters);
             }
             else
             {

@@ -17,5 +17,10 @@ internal static class a
         internal static string 낒냡() => "{낒냡}";
         internal static string 냧() => "{냧}";
         internal static string 냫() => "{냫}";
+
+        /// <summary>The log lines of the funding watcher (a pass starts, ends) and of a failed funding pass.</summary>
+        internal static string 냮() => "{냮}";
+        internal static string 냴() => "{냴}";
+        internal static string 냖() => "{냖}";
     }
 }

@@ -65,13 +65,12 @@ namespace KuCoinVendor.API.DerivativeExchange
                     changed = true;
                 }
             }
-            // A forced change skips the funding time comparison for this update.
+            // A forced change is reported whatever changed; the funding time is taken all the same.
             if (forceChanged)
             {
                 forceChanged = false;
                 changed = true;
             }
-            else
             {
                 DateTime? NextFundingTime = update.NextFundingTime;
                 if (NextFundingTime.HasValue)
