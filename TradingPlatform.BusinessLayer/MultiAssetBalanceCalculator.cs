@@ -18,7 +18,7 @@ public class MultiAssetBalanceCalculator : IBalanceCalculator
     /// <summary>What the order takes of the balance, in the balance's asset (NaN where it can't be reckoned).</summary>
     public double Total { get; private set; } = double.NaN;
 
-    protected OrderRequestParameters RequestParameters { get; private set; }
+    protected OrderRequestParameters RequestParameters { get; set; }
 
     protected Symbol CurrentSymbol => this.RequestParameters?.Symbol;
 
@@ -89,7 +89,7 @@ public class MultiAssetBalanceCalculator : IBalanceCalculator
     protected virtual double CalculateQuantity(double total, double fillPrice) => total / fillPrice;
 
     /// <summary>The price set for the calculation, else the order's limit or trigger price, else the market's side.</summary>
-    private double GetFillPrice()
+    protected double GetFillPrice()
     {
         var p = this.RequestParameters;
         if (!double.IsNaN(this.CurrentFillPrice))

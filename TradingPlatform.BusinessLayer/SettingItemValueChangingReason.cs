@@ -22,4 +22,5 @@ public enum SettingItemValueChangingReason
     Programmatically = Populating,
     WithRecalculate = 200,
     Manual = UserInput, // the stacked-imbalance settings: changed by hand (h/chartA) // the VWAP settings: a change that asks for the values to be calculated again (h/chartA)
+    Slider = 21, // an order form's balance percent slider (006's balance calculator)
 }

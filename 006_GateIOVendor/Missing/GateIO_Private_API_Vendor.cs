@@ -1,3 +1,4 @@
+global using 냎넀 = GateIOVendor.GateIO_Private_API_Vendor;
 namespace GateIOVendor
 {
     using System;
@@ -128,6 +129,10 @@ namespace GateIOVendor
             => new List<OrderType> { new LimitOrderType(TimeInForce.GTC, TimeInForce.IOC), new MarketOrderType(TimeInForce.IOC) };
 
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => this.openOrders.Values.ToList();
+
+        /// <summary>The order entry's balance calculator: the part's own (the quoting currency's balance buying a pair, the
+        /// product's selling; a contract's account balance in its quoting currency).</summary>
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 냎.GateIOBalanceCalculator(this);
 
         private MessageOpenOrder CreateSpotOrder(JObject o)
         {

@@ -362,6 +362,11 @@ namespace GateIOVendor
             return tradingPlatformIntegrationLibraryVendor?.CalculatePnL(parameters);
         }
 
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
+        {
+            return (tradingPlatformIntegrationLibraryVendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+        }
+
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
         {
             return tradingPlatformIntegrationLibraryVendor?.PlaceOrder(parameters);

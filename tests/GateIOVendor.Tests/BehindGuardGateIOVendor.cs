@@ -106,6 +106,7 @@ public sealed class BehindGuardGateIOVendor : Vendor
     public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => this.vendor.GetPendingOrders(token);
     public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => this.vendor.GetPositions(token);
     public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => this.vendor.GetTrades(parameters);
+    protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => ((IBalanceCalculatorFactory)this.vendor).CreateBalanceCalculator(symbol, account);
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => this.vendor.PlaceOrder(parameters);
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => this.vendor.CancelOrder(parameters);
     public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) => this.vendor.ModifyOrder(parameters);

@@ -234,22 +234,21 @@ namespace 냎
                     return;
                 if (RequestParameters.Side == Side.Buy)
                 {
-                    // When buying, the slider share of the quote balance is written both as
-                    // quantity and as total; 40 percent of 500 gives 200.
+                    // When buying, the slider share of the quote balance is the total the
+                    // quantity buys; 40 percent of 500 gives 200.
                     aj = ai * s.Value / 100.0;
                     UpdateQuantity(new double?(aj));
-                    UpdateTotal(new double?(aj), SettingItemValueChangingReason.Slider);
+                    UpdateTotal(GetQuantity(), SettingItemValueChangingReason.Slider);
                     UpdateRisk(GetQuantity());
                     UpdateRiskPercent(GetRisk());
                     return;
                 }
                 else
                 {
-                    // When selling, the slider share of the product balance drives the quantity,
-                    // and the total is set to the same figure first.
+                    // When selling, the slider share of the product balance is the quantity.
                     double ak = ai * s.Value / 100.0;
                     UpdateTotal(new double?(ak));
-                    UpdateQuantity(new double?(ak), SettingItemValueChangingReason.Slider);
+                    UpdateQuantity(GetTotal(), SettingItemValueChangingReason.Slider);
                     UpdateRisk(GetQuantity());
                     UpdateRiskPercent(GetRisk());
                     return;
