@@ -247,6 +247,24 @@ namespace GateIOVendor
         }
 
         /// <summary>
+        /// Closes a contract's position as the part's private client does: a reduce-only IOC order at price "0" (a market
+        /// order) of its whole contracts, signed against the position's side (a long sells).
+        /// </summary>
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
+        {
+            var position = parameters.Position;
+            if (position?.Symbol == null || !this.Contracts.TryGetValue(position.Symbol.Id, out var contract))
+                return base.ClosePosition(parameters);
+            long size = (long)(double.IsNaN(parameters.CloseQuantity) ? position.Quantity : parameters.CloseQuantity);
+            var body = new Dictionary<string, object>
+            {
+                ["contract"] = (string)contract.Contract["name"], ["size"] = position.Side == Side.Buy ? -size : size, ["price"] = "0", ["tif"] = "ioc", ["reduce_only"] = true
+            };
+            var placed = this.Client.Post($"/futures/{contract.Settle}/orders", body, parameters.CancellationToken, out var error);
+            return error != null ? TradingOperationResult.CreateError(parameters.RequestId, error) : TradingOperationResult.CreateSuccess(parameters.RequestId, (string)placed["id"]);
+        }
+
+        /// <summary>
         /// Amends a resting order, as the part's private client does: a spot order's price, then its amount, one field
         /// a call (PATCH /spot/orders/{id}; a refused price sends no amount); a contract's price and size in one call
         /// (PUT /futures/{settle}/orders/{id}, the size signed as placed).

@@ -203,12 +203,19 @@ public sealed partial class GateIOTestServer : LocalServer
                 lock (contracts) known = contracts.Any(c => (string)c["name"] == contract);
                 if (!known)
                     return Fail(400, "CONTRACT_NOT_FOUND", "Contract not found " + contract);
-                // A futures size is whole contracts, negative to sell; price "0" is a market order.
+                // A futures size is whole contracts, negative to sell; price "0" is a market order, filled at once at the
+                // contract's last trade price (its fill and position pushed).
                 long size = (long)b["size"];
                 double price = double.Parse((string)b["price"], CultureInfo.InvariantCulture);
-                var o = new OrderRow(Interlocked.Increment(ref nextId).ToString(), "futures", contract, size < 0 ? "sell" : "buy", price == 0 ? "market" : "limit", price, Math.Abs(size)) { Open = price != 0, FinishAs = price != 0 ? null : "filled" };
+                var o = new OrderRow(Interlocked.Increment(ref nextId).ToString(), "futures", contract, size < 0 ? "sell" : "buy", price == 0 ? "market" : "limit", price, Math.Abs(size));
+                JsonObject last;
+                lock (fills) last = fills.LastOrDefault(f => (string)f["contract"] == contract);
+                if (price == 0 && last == null)
+                    return Fail(400, "ORDER_POC_IMMEDIATE", "No trade to fill a market order at");
                 orders[o.Id] = o;
-                if (o.Open)
+                if (price == 0)
+                    Fill(o.Id, o.Amount, double.Parse((string)last["price"], CultureInfo.InvariantCulture));
+                else
                     PushOrder(o, "put", null);
                 return new HttpResponseData(201, new JsonObject
                 {

@@ -55,6 +55,21 @@ public sealed class AccountStreamTests
         fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
     }
 
+    // Job: close position (the positions screen's close, which the vendor refused): a long contract position is closed by
+    // a market order selling its whole size, reduce-only, as the part's private client sends it; its fill takes it away.
+    [Fact]
+    public void ClosePosition_SellsTheWholeLongAtMarket()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesPositions, "BTC_USDT"), "the user's futures channels");
+        var order = Place("BTC_USDT.usdt", Side.Buy, 40000, 2);
+        fixture.Server.Fill(order.Id, 2, 40000);
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id)?.Quantity == 2, "the position");
+        var result = Core.Instance.ClosePosition(Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id));
+        Assert.Equal(TradingOperationResultStatus.Success, result.Status);
+        Assert.Equal(("sell", "market", 2d), fixture.Server.Orders.Where(o => o.Id == result.OrderId).Select(o => (o.Side, o.Type, o.Amount)).Single());
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
+    }
+
     // Job: orders history: finished spot and futures orders come back from the exchange as they ended.
     [Fact]
     public void OrdersHistory_HoldsFilledAndCancelledOrders()

@@ -109,6 +109,7 @@ public sealed class BehindGuardGateIOVendor : Vendor
     protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => ((IBalanceCalculatorFactory)this.vendor).CreateBalanceCalculator(symbol, account);
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => this.vendor.PlaceOrder(parameters);
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => this.vendor.CancelOrder(parameters);
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => this.vendor.ClosePosition(parameters);
     public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) => this.vendor.ModifyOrder(parameters);
     public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => this.vendor.GetOrdersHistory(parameters);
     public override void SubscribeSymbol(SubscribeQuotesParameters parameters) => this.vendor.SubscribeSymbol(parameters);
