@@ -160,26 +160,40 @@ namespace GateIOVendor
 
         public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
         {
-            var (stream, channel, payload) = this.Channel(parameters);
-            if (stream != null && this.subscriptions.AddOrUpdate(channel + payload[0], 1, (_, n) => n + 1) == 1)
-                stream.Subscribe(channel, payload);
+            foreach (var (stream, channel, payload) in this.Channels(parameters))
+            {
+                if (stream != null && this.subscriptions.AddOrUpdate(channel + payload[0], 1, (_, n) => n + 1) == 1)
+                    stream.Subscribe(channel, payload);
+            }
         }
 
         public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
         {
-            var (stream, channel, payload) = this.Channel(parameters);
-            string key = channel + payload?[0];
-            if (stream == null || !this.subscriptions.TryGetValue(key, out var n))
-                return;
-            if (n <= 1)
+            foreach (var (stream, channel, payload) in this.Channels(parameters))
             {
-                this.subscriptions.TryRemove(key, out _);
-                stream.Unsubscribe(channel, payload);
+                string key = channel + payload?[0];
+                if (stream == null || !this.subscriptions.TryGetValue(key, out var n))
+                    continue;
+                if (n <= 1)
+                {
+                    this.subscriptions.TryRemove(key, out _);
+                    stream.Unsubscribe(channel, payload);
+                }
+                else
+                {
+                    this.subscriptions[key] = n - 1;
+                }
             }
-            else
-            {
-                this.subscriptions[key] = n - 1;
-            }
+        }
+
+        /// <summary>A subscription's channels: quotes also take the tickers channel (the day bar), as the part's market
+        /// client subscribes a symbol's ticker with its quotes.</summary>
+        private IEnumerable<(GateIOStream Stream, string Channel, string[] Payload)> Channels(SubscribeQuotesParameters p)
+        {
+            var c = this.Channel(p);
+            yield return c;
+            if (p.SubscribeType == SubscribeQuoteType.Level1 && c.Stream != null)
+                yield return (c.Stream, c.Channel == GateIOWebsocketChannels.SpotBookTicker ? GateIOWebsocketChannels.SpotTickers : GateIOWebsocketChannels.FuturesTickers, new[] { c.Payload[0] });
         }
 
         private (GateIOStream Stream, string Channel, string[] Payload) Channel(SubscribeQuotesParameters p)
@@ -221,6 +235,26 @@ namespace GateIOVendor
                 case GateIOWebsocketChannels.SpotBookTicker:
                 case GateIOWebsocketChannels.FuturesBookTicker:
                     this.PushMessage(new Quote(Id((string)result["s"]), D(result["b"]), D(result["B"]), D(result["a"]), D(result["A"]), FromMs((long)result["t"])));
+                    break;
+                case GateIOWebsocketChannels.SpotTickers:
+                case GateIOWebsocketChannels.FuturesTickers:
+                    // The day bar, as the part's market vendor makes it: bid and ask only from a spot ticker, a contract's
+                    // funding rate where it has one. Spot sends one ticker, futures a list.
+                    foreach (var t in result is JArray list ? list.OfType<JObject>() : new[] { (JObject)result })
+                    {
+                        bool spot = market == "spot";
+                        var bar = new DayBar(Id((string)(t["currency_pair"] ?? t["contract"])), DateTimeOffset.FromUnixTimeSeconds((long)message["time"]).UtcDateTime)
+                        {
+                            Last = D(t["last"]), High = D(t["high_24h"]), Low = D(t["low_24h"]), ChangePercentage = D(t["change_percentage"]),
+                            Volume = D(t[spot ? "base_volume" : "volume_24h_base"]), QuoteAssetVolume = D(t[spot ? "quote_volume" : "volume_24h_quote"])
+                        };
+                        if (spot)
+                            (bar.Ask, bar.Bid) = (D(t["lowest_ask"]), D(t["highest_bid"]));
+                        else if (t["funding_rate"] != null)
+                            bar.FundingRate = D(t["funding_rate"]);
+                        this.PushMessage(bar);
+                    }
+
                     break;
                 case GateIOWebsocketChannels.SpotTrades:
                     this.PushMessage(new Last(Id((string)result["currency_pair"]), D(result["price"]), D(result["amount"]), FromMs((long)D(result["create_time_ms"])))

@@ -56,6 +56,32 @@ public sealed class GateIOVendorTests
         }
     }
 
+    // Job: the day's statistics (the symbol's day bar, which the vendor never sent): a contract's quotes also take its
+    // tickers channel, whose ticker becomes the day bar (high, low, volume, change, funding rate).
+    [Fact]
+    public void ContractTicker_BecomesTheDayBar()
+    {
+        var contract = fixture.Public.BusinessObjects.GetSymbol("BTC_USDT.usdt");
+        DayBar bar = null;
+        DayBarHandler onBar = (_, b) => bar = b;
+        contract.NewDayBar += onBar;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesTickers, "BTC_USDT"), "the tickers subscription");
+            fixture.Server.Publish(GateIOWebsocketChannels.FuturesTickers, "BTC_USDT", new JsonArray(new JsonObject
+            {
+                ["contract"] = "BTC_USDT", ["last"] = "40100", ["change_percentage"] = "2.5", ["high_24h"] = "40500", ["low_24h"] = "39000",
+                ["volume_24h_base"] = "120", ["volume_24h_quote"] = "4800000", ["funding_rate"] = "0.0001"
+            }));
+            fixture.WaitFor(() => bar != null, "the day bar");
+            Assert.Equal((40500d, 39000d, 120d, 2.5, 0.0001), (contract.High, contract.Low, contract.Volume, bar.ChangePercentage, bar.FundingRate));
+        }
+        finally
+        {
+            contract.NewDayBar -= onBar;
+        }
+    }
+
     [Fact]
     public void LoadsMinuteCandlesAndTicksOldestFirst()
     {
