@@ -1,3 +1,4 @@
+global using 냎넀 = GateIOVendor.GateIO_Private_API_Vendor;
 namespace GateIOVendor
 {
     using System;
@@ -129,6 +130,10 @@ namespace GateIOVendor
 
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => this.openOrders.Values.ToList();
 
+        /// <summary>The order entry's balance calculator: the part's own (the quoting currency's balance buying a pair, the
+        /// product's selling; a contract's account balance in its quoting currency).</summary>
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 냎.GateIOBalanceCalculator(this);
+
         private MessageOpenOrder CreateSpotOrder(JObject o)
         {
             double amount = D(o["amount"]);
@@ -239,6 +244,24 @@ namespace GateIOVendor
             this.openOrders.TryRemove(parameters.OrderId, out _);
             this.PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
             return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+        }
+
+        /// <summary>
+        /// Closes a contract's position as the part's private client does: a reduce-only IOC order at price "0" (a market
+        /// order) of its whole contracts, signed against the position's side (a long sells).
+        /// </summary>
+        public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
+        {
+            var position = parameters.Position;
+            if (position?.Symbol == null || !this.Contracts.TryGetValue(position.Symbol.Id, out var contract))
+                return base.ClosePosition(parameters);
+            long size = (long)(double.IsNaN(parameters.CloseQuantity) ? position.Quantity : parameters.CloseQuantity);
+            var body = new Dictionary<string, object>
+            {
+                ["contract"] = (string)contract.Contract["name"], ["size"] = position.Side == Side.Buy ? -size : size, ["price"] = "0", ["tif"] = "ioc", ["reduce_only"] = true
+            };
+            var placed = this.Client.Post($"/futures/{contract.Settle}/orders", body, parameters.CancellationToken, out var error);
+            return error != null ? TradingOperationResult.CreateError(parameters.RequestId, error) : TradingOperationResult.CreateSuccess(parameters.RequestId, (string)placed["id"]);
         }
 
         /// <summary>
