@@ -48,7 +48,7 @@ namespace 냶
             var subscribe = new WsRequest<WsParams>
             {
                 Method = CryptoComWSMethods.WsSubscribeMethodName,
-                Params = new WsParams { Channels = new[] { CryptoComWSChannels.UserOrder, CryptoComWSChannels.UserTrade, CryptoComWSChannels.UserBalance, CryptoComWSChannels.UserPositions } },
+                Params = new WsParams { Channels = UserChannels },
             };
             return Request(auth, auth.Id, token, out error) && Request(subscribe, subscribe.Id, token, out error);
         }
@@ -69,6 +69,12 @@ namespace 냶
         }
 
         internal void Disconnect() => socket?.Close();
+
+        /// <summary>The user channels the stream subscribes.</summary>
+        protected virtual string[] UserChannels => [CryptoComWSChannels.UserOrder, CryptoComWSChannels.UserTrade, CryptoComWSChannels.UserBalance, CryptoComWSChannels.UserPositions];
+
+        /// <summary>A push of another user channel.</summary>
+        protected virtual void OnChannel(string channel, JArray data) { }
 
         private void OnMessage(string method, JObject message)
         {
@@ -93,6 +99,9 @@ namespace 냶
                 case CryptoComWSChannels.UserPositions:
                     foreach (var position in data.ToObject<넌냛[]>())
                         positionUpdated?.Invoke(position);
+                    break;
+                default:
+                    OnChannel((string)result["channel"], data);
                     break;
             }
         }
@@ -145,7 +154,7 @@ namespace 냶
 
         internal OrderResult 낿(넌냃 request, CancellationToken token) => Order(CryptoComWSMethods.ClosePositionMethod, request, token);
 
-        private OrderResult Order(string method, object request, CancellationToken token)
+        protected OrderResult Order(string method, object request, CancellationToken token)
         {
             var reply = Call<OrderResult>(method, request, token);
             var result = reply.Result ?? new OrderResult();
@@ -154,7 +163,7 @@ namespace 냶
             return result;
         }
 
-        private ApiResult<T> Call<T>(string method, object parameters, CancellationToken token)
+        protected ApiResult<T> Call<T>(string method, object parameters, CancellationToken token)
         {
             try
             {
@@ -166,13 +175,13 @@ namespace 냶
             }
         }
 
-        private static TItem[] Items<T, TItem>(ApiResult<T> reply, Func<T, TItem[]> items, out string error)
+        protected static TItem[] Items<T, TItem>(ApiResult<T> reply, Func<T, TItem[]> items, out string error)
         {
             error = reply.IsSuccess ? null : reply.Message ?? reply.Code.ToString();
             return reply.Result is T result ? items(result) ?? [] : [];
         }
 
-        private class AccountList
+        internal class AccountList
         {
             [JsonProperty("accounts")]
             public 냶납[] Accounts { get; set; }

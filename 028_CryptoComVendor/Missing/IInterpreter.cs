@@ -33,7 +33,7 @@ namespace CryptoComVendor.Protocol.V2
     }
 
     /// <summary>A symbol of one market client (the trading vendor's 냶넌: its requests read the id).</summary>
-    internal class ExchangeSymbol : 냶.냶넌
+    internal class ExchangeSymbol : global::CryptoComVendor.API.Objects.Common.CryptoComBaseData, 냶.냶넌
     {
         public string Id { get; set; }
         public string Base { get; set; }
@@ -42,6 +42,8 @@ namespace CryptoComVendor.Protocol.V2
         public string QuoteCurrency => Quote;
         public double? PriceTickSize { get; set; }
         public bool IsIndex { get; set; }
+        public bool MarginTradingEnabled { get; set; }
+        public string FormattedQuoteCurrencyName => FormatCurrencyName(Quote);
     }
 
     /// <summary>A market client that trades (the type GetClient hands back).</summary>

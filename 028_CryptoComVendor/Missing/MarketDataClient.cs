@@ -35,6 +35,7 @@ namespace CryptoComVendor.Protocol.V2
                     {
                         Id = (string)item["id"], Base = (string)item["base"], Quote = (string)item["quote"],
                         PriceTickSize = (double?)item["tick_size"], IsIndex = (bool?)item["is_index"] ?? false,
+                        MarginTradingEnabled = (bool?)item["margin_trading_enabled"] ?? false,
                     };
                 if (stream == null)
                 {

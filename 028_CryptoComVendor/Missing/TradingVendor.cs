@@ -52,7 +52,7 @@ namespace 냶
     }
 
     /// <summary>The account's balance: the part's AccountBalance (user.balance, account summary).</summary>
-    internal class 냶납 : AccountBalance
+    internal class 냶납 : AccountBalance, CryptoComVendor.Entity.ICryptoComAccount
     {
         public string FormattedCurrency => Currency;
         public double Cash => Balance;
@@ -74,7 +74,9 @@ namespace 냶
     {
         private readonly 냶냴 client;
 
-        protected 냶난(냶냴 client) : base(client.Api, SymbolType.Futures, s => new DerivativesApiClient(s)) => this.client = client;
+        protected 냶난(냶냴 client) : this(client, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
+
+        protected 냶난(냶냴 client, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(client.Api, symbolType, createStream) => this.client = client;
 
         protected Dictionary<string, ExchangeSymbol> 냵냍 => symbols;
 

@@ -7,7 +7,8 @@
 // each change of the book, each trade and the ticker after it; it sends public/heartbeat and counts the answers.
 // Accounts (key1, key2) trade against each other: each has a USDT balance (fees of 0.1% and realised PnL taken from
 // it, resting orders reserved) and positions by instrument. The private calls list the account summary, open orders,
-// positions, trades and order history and close a position at the market; on the socket an account authorises with
+// positions, trades and order history and close a position at the market (tickers: of all traded instruments
+// without an instrument name); on the socket an account authorises with
 // public/auth (HMAC of method + id + key + nonce) and then gets user.order, user.trade, user.balance and
 // user.positions pushes of its own orders, fills, balance and positions.
 using System.Net;
@@ -83,7 +84,8 @@ public sealed class CryptoComServer : IDisposable
             return new JObject { ["code"] = 0, ["data"] = new JArray(
                 Instrument("BTC", "USDT"), Instrument("ETH", "USDT")) };
         if (path == "tickers")
-            return new JObject { ["code"] = 0, ["data"] = new JArray(Ticker(request.QueryString["instrument_name"]!)) };
+            return new JObject { ["code"] = 0, ["data"] = string.IsNullOrEmpty(request.QueryString["instrument_name"])
+                ? new JArray(lastPrice.Keys.Select(Ticker)) : new JArray(Ticker(request.QueryString["instrument_name"]!)) };
         if (path == "candles")
         {
             long to = long.Parse(request.QueryString["to"]!);

@@ -55,7 +55,7 @@ public class CryptoComVendorTests : IDisposable
     {
         var vendor = new TradingCompositeVendor(new SpotTradingClient(new SpotPrivateApi("key1", "secret1", Settings), false));
         vendor.Connect(new ConnectRequestParameters());
-        var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters { SymbolId = "BTC_USDT", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 40000, Quantity = 0.5 });
+        var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters { SymbolId = "BTC_USDT", Side = Side.Buy, OrderTypeId = OrderType.Limit, TimeInForce = TimeInForce.GTC, Price = 40000, Quantity = 0.5 });
         Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
         Assert.Equal("BUY", (string)server.Orders[placed.OrderId]["side"]);
 
@@ -77,7 +77,7 @@ public class CryptoComVendorTests : IDisposable
     {
         var vendor = new TradingCompositeVendor(new SpotTradingClient(new SpotPrivateApi("key1", "other", Settings), false));
         vendor.Connect(new ConnectRequestParameters());
-        var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters { SymbolId = "BTC_USDT", Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 1, Quantity = 1 });
+        var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters { SymbolId = "BTC_USDT", Side = Side.Sell, OrderTypeId = OrderType.Limit, TimeInForce = TimeInForce.GTC, Price = 1, Quantity = 1 });
         Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
         Assert.Contains("bad signature", placed.Message);
     }

@@ -12,6 +12,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace CryptoComVendor.Integration.Connectors
 {
+    using Core = TradingPlatform.BusinessLayer.Core;
     /// <summary>
     /// Connector version that shows spot and margin balances of the accounts as separate assets
     /// </summary>

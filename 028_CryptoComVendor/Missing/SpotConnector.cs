@@ -1,0 +1,261 @@
+global using CryptoComPlaceOrderRequest = 넌.CreateOrderRequest;
+global using CryptoSymbolInfo = CryptoComVendor.Protocol.V2.ExchangeSymbol;
+global using ComplexBalanceItem = 냶.냶납;
+global using OrderItemBase = 냶.냶낭;
+global using UserOrderItem = 냶.냶낙;
+global using UserTradeItem = 냶.냶냂;
+using Clients;
+using CryptoComVendor.Api.Connection;
+using CryptoComVendor.Api.Constants;
+using CryptoComVendor.API;
+using CryptoComVendor.API.Common;
+using CryptoComVendor.API.Requests;
+using CryptoComVendor.Entity;
+using CryptoComVendor.Integration.Connectors;
+using CryptoComVendor.Protocol.V2;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+using 넌;
+using 냶;
+
+namespace CryptoComVendor.Entity
+{
+    /// <summary>A balance of the account summary (spot or margin), as the multi-account connector reads it.</summary>
+    internal interface ICryptoComAccount
+    {
+        string Currency { get; }
+    }
+
+    /// <summary>A margin order (private/margin/*, user.margin.order); the connector marks it apart from spot orders.</summary>
+    internal class MarginUserOrderItem : 냶낙 { }
+
+    /// <summary>A margin trade (private/margin/get-trades, user.margin.trade).</summary>
+    internal class CryptoComMarginTransfer : 냶냂 { }
+
+    /// <summary>What the connector hands an order update to (the trading vendor's open-order book).</summary>
+    internal interface IOrderUpdatesHandler
+    {
+        void HandleOrderUpdate(OrderItemBase order);
+    }
+
+    /// <summary>A vendor that tells the available balance of an asset and when the balances change.</summary>
+    internal interface ICryptoAssetManagement
+    {
+        event Action BalancesUpdated;
+        bool TryGetCryptoBalance(string assetId, out double balance);
+    }
+}
+
+namespace CryptoComVendor.API.Requests
+{
+    /// <summary>An order to cancel (private/cancel-order, or private/margin/cancel-order for a margin order).</summary>
+    internal class CryptoComCancelOrderRequest
+    {
+        public CryptoComCancelOrderRequest(CryptoSymbolInfo symbol, string orderId, bool isMarginTradingRequest)
+        {
+            SymbolId = symbol.Id;
+            OrderId = orderId;
+            IsMarginTradingRequest = isMarginTradingRequest;
+        }
+
+        [JsonProperty("instrument_name")]
+        public string SymbolId { get; }
+
+        [JsonProperty("order_id")]
+        public string OrderId { get; }
+
+        [JsonIgnore]
+        public bool IsMarginTradingRequest { get; set; }
+    }
+}
+
+namespace CryptoComVendor
+{
+    /// <summary>The connector's texts: not in the repository and not guessed, each a marker of its own name.</summary>
+    internal static class LocalizationKeys
+    {
+        internal const string ProcessErrorEmptyAccounts = "{ProcessErrorEmptyAccounts}";
+        internal const string ProcessErrorEmptyMarginAccounts = "{ProcessErrorEmptyMarginAccounts}";
+        internal const string CancellationIsWaitingForAnswerFromThePlatform = "{CancellationIsWaitingForAnswerFromThePlatform}";
+        internal const string OperationFailed = "{OperationFailed}";
+        internal const string MarginOrder = "{MarginOrder}";
+        internal const string SpotOrder = "{SpotOrder}";
+        internal const string OrderKindContext = "{OrderKindContext}";
+    }
+
+    /// <summary>The connector's names: the account and order settings the rest of the part uses, the cross-rate currencies.</summary>
+    internal static class CryptoComConstants
+    {
+        internal static string AccountId => VendorStrings.AccountName();
+        internal const string MultiAccountRuleName = "{MultiAccountRuleName}";
+        internal static string PostOnlyParameter => a.o.냺();
+        internal static string TradeModeParameter => a.o.냍();
+        internal const string BtcCurrency = "BTC";
+        internal const string UsdCurrency = "USD";
+        internal const string UsdtCurrency = "USDT";
+    }
+
+    /// <summary>The connector's conversions: the part's CryptoComConverters.</summary>
+    internal static class CryptoComConverter
+    {
+        internal static API.Enums.CryptoComSide Convert(Side side) => side.ToCryptoComSide();
+        internal static API.Enums.CryptoComTimeInForce Convert(TimeInForce timeInForce) => timeInForce.ToCryptoComTimeInForce();
+    }
+}
+
+namespace CryptoComVendor.API
+{
+    /// <summary>
+    /// The spot account's client of the multi-account connector: the exchange client's signed calls and user stream
+    /// (user.order, user.trade, user.balance; with margin also user.margin.*), under the connector's names.
+    /// </summary>
+    internal class CryptoComClient : 냶냴
+    {
+        private readonly bool margin;
+
+        public CryptoComClient(PrivateApi api, bool supportMarginTrading) : base(api) => margin = supportMarginTrading;
+
+        internal event Action<ComplexBalanceItem> BalanceUpdated { add => 낿(value); remove => 낒(value); }
+        internal event Action<UserOrderItem> UserOrderUpdated { add => 낿(value); remove => 낒(value); }
+        internal event Action<UserTradeItem> UserTradeUpdated { add => 낿(value); remove => 낒(value); }
+        internal event Action<ComplexBalanceItem> MarginBalanceUpdated;
+        internal event Action<MarginUserOrderItem> MarginUserOrderUpdated;
+        internal event Action<CryptoComMarginTransfer> MarginUserTradeUpdated;
+
+        protected override string[] UserChannels => margin
+            ? [CryptoComWSChannels.UserOrder, CryptoComWSChannels.UserTrade, CryptoComWSChannels.UserBalance,
+               CryptoComWSChannels.AccountMarginOrdersUpdate, CryptoComWSChannels.AccountMarginTradesUpdate, CryptoComWSChannels.AccountMarginBalanceUpdate]
+            : [CryptoComWSChannels.UserOrder, CryptoComWSChannels.UserTrade, CryptoComWSChannels.UserBalance];
+
+        protected override void OnChannel(string channel, JArray data)
+        {
+            if (channel == CryptoComWSChannels.AccountMarginBalanceUpdate)
+                foreach (var balance in data.ToObject<ComplexBalanceItem[]>())
+                    MarginBalanceUpdated?.Invoke(balance);
+            else if (channel == CryptoComWSChannels.AccountMarginOrdersUpdate)
+                foreach (var order in data.ToObject<MarginUserOrderItem[]>())
+                    MarginUserOrderUpdated?.Invoke(order);
+            else if (channel == CryptoComWSChannels.AccountMarginTradesUpdate)
+                foreach (var trade in data.ToObject<CryptoComMarginTransfer[]>())
+                    MarginUserTradeUpdated?.Invoke(trade);
+        }
+
+        internal AccountList GetAccounts(CancellationToken token, out string error) => Accounts(CryptoComWSMethods.AccountRequestMethod, token, out error);
+        internal AccountList GetMarginAccounts(CancellationToken token, out string error) => Accounts(CryptoComWSMethods.AccountMarginRequestMethod, token, out error);
+
+        private AccountList Accounts(string method, CancellationToken token, out string error)
+        {
+            var reply = Call<AccountList>(method, new { }, token);
+            error = reply.IsSuccess ? null : reply.Message ?? reply.Code.ToString();
+            return reply.Result ?? new AccountList();
+        }
+
+        internal UserOrderItem[] GetOpenOrders(CancellationToken token, out string error) => Orders<UserOrderItem>(CryptoComWSMethods.OpenOrdersRequestMethod, new { }, token, out error);
+        internal MarginUserOrderItem[] GetOpenMarginOrders(CancellationToken token, out string error) => Orders<MarginUserOrderItem>(CryptoComWSMethods.MarginOpenOrdersRequestMethod, new { }, token, out error);
+
+        internal OrderResult PlaceOrder(CryptoComPlaceOrderRequest request, CancellationToken token) =>
+            Order(request.IsMarginTradingRequest ? CryptoComWSMethods.MarginOrder_CreateMethodName : CryptoComWSMethods.Order_CreateMethodName, request, token);
+
+        internal OrderResult CancelOrder(CryptoComCancelOrderRequest request, CancellationToken token) =>
+            Order(request.IsMarginTradingRequest ? CryptoComWSMethods.MarginOrder_CancelMethodName : CryptoComWSMethods.Order_CancelMethodName, request, token);
+
+        /// <summary>The user's trades in [from, to] (one a second).</summary>
+        internal UserTradeItem[] GetUserTrades(DateTime from, DateTime to, CancellationToken token, out string error)
+        {
+            RateLimits.GetSpotUserTrades.Wait();
+            return Trades<UserTradeItem>(CryptoComWSMethods.Trades_GetMethodName, from, to, token, out error);
+        }
+
+        internal CryptoComMarginTransfer[] GetMarginTrades(DateTime from, DateTime to, CancellationToken token, out string error)
+        {
+            RateLimits.GetMarginUserTrades.Wait();
+            return Trades<CryptoComMarginTransfer>(CryptoComWSMethods.MarginTrades_GetMethodName, from, to, token, out error);
+        }
+
+        /// <summary>The orders in [from, to] that left the book (one a second).</summary>
+        internal UserOrderItem[] GetOrdersHistory(DateTime from, DateTime to, CancellationToken token, out string error)
+        {
+            RateLimits.GetSpotOrdersHistory.Wait();
+            return Orders<UserOrderItem>(CryptoComWSMethods.OrderHistoryRequestMethod, Range(from, to), token, out error);
+        }
+
+        internal MarginUserOrderItem[] GetMarginOrdersHistory(DateTime from, DateTime to, CancellationToken token, out string error)
+        {
+            RateLimits.GetMarginOrdersHistory.Wait();
+            return Orders<MarginUserOrderItem>(CryptoComWSMethods.MarginOrderHistoryRequestMethod, Range(from, to), token, out error);
+        }
+
+        /// <summary>The tickers of all instruments (public REST).</summary>
+        internal CryptoComTicker[] GetSummaries(CancellationToken token, out string error)
+        {
+            error = null;
+            return Api.GetTickers(string.Empty, token).ToObject<CryptoComTicker[]>();
+        }
+
+        private static object Range(DateTime from, DateTime to) => new { start_time = from.ToUnixMilliseconds(), end_time = to.ToUnixMilliseconds(), page_size = 200 };
+
+        private T[] Trades<T>(string method, DateTime from, DateTime to, CancellationToken token, out string error) =>
+            Items(Call<UserTradesResponse<T>>(method, Range(from, to), token), r => r.TradesList, out error);
+
+        private T[] Orders<T>(string method, object parameters, CancellationToken token, out string error) =>
+            Items(Call<OrderPage<T>>(method, parameters, token), r => r.Orders, out error);
+
+        private class OrderPage<T>
+        {
+            [JsonProperty("order_list")]
+            public T[] Orders { get; set; }
+        }
+    }
+}
+
+namespace CryptoComVendor.Integration.Connectors
+{
+    /// <summary>
+    /// The multi-account connector's base: the spot market's data client (symbols, quotes over the spot stream) and
+    /// the trading vendor's base over the client (user stream connected after the symbols, open-order book, trade
+    /// messages), under the connector's names.
+    /// </summary>
+    internal abstract class CryptoComConnector : 냶난, IOrderUpdatesHandler
+    {
+        protected CryptoComConnector(CryptoComClient client, bool supportMarginTrading) : base(client, SymbolType.Crypto, s => new SpotApiClient(s)) =>
+            SupportMarginTrading = supportMarginTrading;
+
+        public bool SupportMarginTrading { get; }
+
+        protected Dictionary<string, CryptoSymbolInfo> _symbols => 냵냍;
+        protected Dictionary<string, MessageOpenOrder> _openOrders => 낦낞;
+
+        protected override VendorSymbol StreamSymbol(string id) => new SpotSymbol(id);
+
+        protected string GenerateClientOrderId() => 낒();
+
+        protected MessageAsset CreateMessageAsset(string currency) => 낭(currency);
+
+        protected virtual MessageOpenOrder GetMessageOpenOrder(OrderItemBase order) => base.낿(order);
+
+        protected override MessageOpenOrder 낿(OrderItemBase order) => GetMessageOpenOrder(order);
+
+        protected MessageTrade GetMessageTrade(냶냶 trade) => 낿(trade);
+
+        void IOrderUpdatesHandler.HandleOrderUpdate(OrderItemBase order) => 낒(order);
+
+        public virtual IList<MessageTrade> LoadTradesHistory(TradesHistoryRequestParameters parameters, float progressFrom, float progressTo) => new List<MessageTrade>();
+
+        public virtual IList<MessageOrderHistory> LoadOrdersHistory(OrdersHistoryRequestParameters parameters, float progressFrom, float progressTo) => new List<MessageOrderHistory>();
+
+        public override IList<MessageTrade> 낿(TradesHistoryRequestParameters parameters, float progressFrom, float progressTo) => LoadTradesHistory(parameters, progressFrom, progressTo);
+
+        public override IList<MessageOrderHistory> 낿(OrdersHistoryRequestParameters parameters, float progressFrom, float progressTo) => LoadOrdersHistory(parameters, progressFrom, progressTo);
+    }
+}
+
+namespace CryptoComVendor.Protocol.V2
+{
+    /// <summary>The spot market's trading client Connect builds: the part's multi-account connector over the spot account (no margin).</summary>
+    internal class SpotTradingClient : CryptoComConnectorMultiAccount
+    {
+        public SpotTradingClient(SpotPrivateApi api, bool isLive) : base(new CryptoComClient(api, false), false) { }
+    }
+}
