@@ -5,7 +5,7 @@ using Newtonsoft.Json;
 namespace Clients
 {
     /// <summary>The channel kinds the Clients/ subscribe.</summary>
-    internal enum ChannelType { Ticker, Trade, Quote, Book, DepthBook }
+    internal enum ChannelType { Ticker, Trade, Quote, Book, DepthBook, Mark, Index, Funding }
 
     /// <summary>A symbol the Clients/ subscribe, by the exchange's instrument id.</summary>
     internal class VendorSymbol

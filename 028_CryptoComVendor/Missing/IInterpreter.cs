@@ -10,7 +10,7 @@ namespace CryptoComVendor.Protocol.V2
     internal abstract class IInterpreter : global::Core.InnerVendor
     {
         public abstract ExchangeSymbol GetSymbol(string symbolId);
-        public override bool ContainsSymbol(string symbolId) => GetSymbol(symbolId) != null;
+        internal override bool ContainsSymbol(string symbolId) => GetSymbol(symbolId) != null;
         public virtual IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters, int progressFrom, int progressTo) => base.GetTrades(parameters) ?? new List<MessageTrade>();
         public virtual IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters, int progressFrom, int progressTo) => base.GetOrdersHistory(parameters) ?? new List<MessageOrderHistory>();
     }

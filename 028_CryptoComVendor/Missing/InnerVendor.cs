@@ -8,7 +8,7 @@ namespace Core
     /// </summary>
     abstract class InnerVendor : Vendor
     {
-        public abstract bool ContainsSymbol(string symbolId);
+        internal abstract bool ContainsSymbol(string symbolId);
 
         public virtual bool IsConnected { get; protected set; }
     }

@@ -155,9 +155,4 @@ namespace CryptoComVendor.Protocol.V2
                 }).ToList();
         }
     }
-
-    internal class DerivativeMarketDataClient : MarketDataClient
-    {
-        public DerivativeMarketDataClient(DerivativePublicApi api) : base(api, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
-    }
 }

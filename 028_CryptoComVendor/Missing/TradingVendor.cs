@@ -142,7 +142,7 @@ namespace 넌
 
         internal virtual 냶.냶넌 낒(string symbolId) => GetSymbol(symbolId);
 
-        public override bool ContainsSymbol(string symbolId) => 낿(symbolId);
+        internal override bool ContainsSymbol(string symbolId) => 낿(symbolId);
 
         protected MessageAsset 낭(string currency) => new MessageAsset { Id = currency, Name = currency };
 
@@ -258,7 +258,7 @@ namespace 넌
         internal static CryptoComPeriod 낿(Period period) => Enum.GetValues<CryptoComPeriod>()[Array.IndexOf(Periods, period)];
 
         /// <summary>The platform's periods in CryptoComPeriod's order.</summary>
-        private static readonly Period[] Periods = [Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.HOUR6,
+        internal static readonly Period[] Periods = [Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.HOUR6,
             Period.HOUR12, Period.DAY1, Period.WEEK1, new Period(BasePeriod.Week, 2), Period.MONTH1];
     }
 }

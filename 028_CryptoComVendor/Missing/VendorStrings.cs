@@ -43,5 +43,18 @@ namespace CryptoComVendor
         internal static string SimulateEnvironment() => "{SimulateEnvironment}";
         internal static string SpotExchange() => "{SpotExchange}";
         internal static string VendorName() => "{VendorName}";
+        internal static string ConnectionFailed() => "{ConnectionFailed}";
+        internal static string ConnectionSuccess() => "{ConnectionSuccess}";
+        internal static string PairSeparator() => "{PairSeparator}";
+        // The exchange the market clients list their symbols under (a.o.냇, as MarketDataClient names it).
+        internal static string ExchangeId() => a.o.냇();
+        internal static string FundingGroup() => "{FundingGroup}";
+        internal static string FundingRateId() => "{FundingRateId}";
+        internal static string FundingRateKey() => "{FundingRateKey}";
+        internal static string FundingTimeId() => "{FundingTimeId}";
+        internal static string FundingTimeKey() => "{FundingTimeKey}";
+        internal static string IndexSymbolSuffix() => "{IndexSymbolSuffix}";
+        // The instrument type of an index symbol: the part's CryptoComSymbol.IndexSymbolType (IsIndex compares it).
+        internal static string IndexInstrumentType() => API.Objects.CryptoComSymbol.IndexSymbolType;
     }
 }

@@ -4,7 +4,10 @@
 // Orders match against the resting limit orders of their instrument (price, then time priority); the rest of a
 // limit order rests in the book. The market-data WebSocket (ws://…/ws) takes subscribe/unsubscribe requests for the
 // channels ticker.X, trade.X, book.X and book.X.N (N levels), sends a book/ticker snapshot on subscribe and pushes
-// each change of the book, each trade and the ticker after it; it sends public/heartbeat and counts the answers.
+// each change of the book, each trade and the ticker after it (the day's high, low, volume and change from its trades);
+// the price channels mark.X (middle of the book), index.X (last price of the instrument X names) and funding.X
+// ((mark - index) / index) are sent on subscribe and with each change of the book; it sends public/heartbeat and
+// counts the answers. The instrument list carries the spot and the derivatives fields (a perpetual and a future).
 // Accounts (key1, key2) trade against each other: each has a USDT balance (fees of 0.1% and realised PnL taken from
 // it, resting orders reserved) and positions by instrument. The private calls list the account summary, open orders,
 // positions, trades and order history and close a position at the market (tickers: of all traded instruments
@@ -32,6 +35,7 @@ public sealed class CryptoComServer : IDisposable
     private const double InitialBalance = 10000, FeeRate = 0.001;
     private int nextOrder = 1000, nextTrade = 1;
     private readonly Dictionary<string, double> lastPrice = new();
+    private readonly Dictionary<string, (double open, double high, double low, double volume)> dayStats = new();
     private readonly List<Session> sessions = new();
 
     public string Url { get; }
@@ -71,10 +75,13 @@ public sealed class CryptoComServer : IDisposable
         }
     }
 
-    private static JObject Instrument(string b, string q) => new()
+    private static JObject Instrument(string b, string q, string type) => new()
     {
         ["id"] = b + "_" + q, ["base"] = b, ["quote"] = q, ["tick_size"] = 0.01,
         ["instrument_name"] = b + "_" + q, ["base_currency"] = b, ["quote_currency"] = q, ["price_decimals"] = 2, ["quantity_decimals"] = 4,
+        ["symbol"] = b + "_" + q, ["inst_type"] = type, ["display_name"] = b + "_" + q, ["base_ccy"] = b, ["quote_ccy"] = q,
+        ["price_tick_size"] = 0.01, ["qty_tick_size"] = 0.0001, ["tradable"] = true, ["underlying_symbol"] = b + q,
+        ["expiry_timestamp_ms"] = type == "FUTURE" ? 1_900_000_000_000 : null,
     };
 
     private JObject Handle(HttpListenerRequest request)
@@ -82,7 +89,7 @@ public sealed class CryptoComServer : IDisposable
         string path = request.Url!.AbsolutePath.Trim('/');
         if (path == "instruments")
             return new JObject { ["code"] = 0, ["data"] = new JArray(
-                Instrument("BTC", "USDT"), Instrument("ETH", "USDT")) };
+                Instrument("BTC", "USDT", "PERPETUAL_SWAP"), Instrument("ETH", "USDT", "FUTURE")) };
         if (path == "tickers")
             return new JObject { ["code"] = 0, ["data"] = string.IsNullOrEmpty(request.QueryString["instrument_name"])
                 ? new JArray(lastPrice.Keys.Select(Ticker)) : new JArray(Ticker(request.QueryString["instrument_name"]!)) };
@@ -272,6 +279,8 @@ public sealed class CryptoComServer : IDisposable
             else
                 resting.Value["remaining"] = left - fill;
             lastPrice[instrument] = at;
+            var day = dayStats.GetValueOrDefault(instrument, (at, at, at, 0));
+            dayStats[instrument] = (day.open, Math.Max(day.high, at), Math.Min(day.low, at), day.volume + fill);
             long time = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
             Fill(order, fill, at, time);
             Fill(resting.Value, fill, at, time);
@@ -308,12 +317,42 @@ public sealed class CryptoComServer : IDisposable
     private JObject Ticker(string instrument)
     {
         var top = Book(instrument, 1);
-        return new JObject { ["i"] = instrument, ["b"] = top["bids"]!.FirstOrDefault()?[0], ["k"] = top["asks"]!.FirstOrDefault()?[0],
+        var ticker = new JObject { ["i"] = instrument, ["b"] = top["bids"]!.FirstOrDefault()?[0], ["k"] = top["asks"]!.FirstOrDefault()?[0],
             ["a"] = lastPrice.TryGetValue(instrument, out var last) ? last : null, ["t"] = top["t"] };
+        if (dayStats.TryGetValue(instrument, out var day))
+            (ticker["h"], ticker["l"], ticker["v"], ticker["c"]) = (day.high, day.low, day.volume, (last - day.open) / day.open);
+        return ticker;
+    }
+
+    /// <summary>The mark price: the middle of the top of the book, else the last price.</summary>
+    private double? MarkPrice(string instrument)
+    {
+        var top = Book(instrument, 1);
+        if (top["bids"]!.FirstOrDefault() is JToken bid && top["asks"]!.FirstOrDefault() is JToken ask)
+            return ((double)bid[0]! + (double)ask[0]!) / 2;
+        return lastPrice.TryGetValue(instrument, out var last) ? last : null;
+    }
+
+    /// <summary>A price channel's value: mark.X, funding.X ((mark - index) / index) of an instrument, index.X (the last
+    /// price) of the instrument whose base and quote X begins with.</summary>
+    private double? Price(string channel)
+    {
+        var parts = channel.Split('.', 2);
+        string instrument = parts[0] == "index" ? lastPrice.Keys.FirstOrDefault(i => parts[1].StartsWith(i.Replace("_", ""))) ?? "" : parts[1];
+        double? index = lastPrice.TryGetValue(instrument, out var last) ? last : null;
+        return parts[0] switch { "mark" => MarkPrice(instrument), "index" => index, "funding" => (MarkPrice(instrument) - index) / index, _ => null };
+    }
+
+    private void PublishPrices(IEnumerable<string> channels)
+    {
+        foreach (string channel in channels)
+            if (Price(channel) is double value)
+                Publish(channel, channel.Split('.')[0], channel.Split('.', 2)[1], new JArray(new JObject { ["v"] = value, ["t"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() }));
     }
 
     private void PublishBook(string instrument)
     {
+        PublishPrices(SubscribedChannels().Where(c => c.StartsWith("mark.") || c.StartsWith("index.") || c.StartsWith("funding.")).ToList());
         foreach (string channel in SubscribedChannels().Where(c => c.StartsWith("book." + instrument)).ToList())
             Publish(channel, "book", instrument, new JArray(Book(instrument, Depth(channel))));
     }
@@ -404,7 +443,8 @@ public sealed class CryptoComServer : IDisposable
         session.Send(new JObject { ["id"] = request["id"], ["method"] = method, ["code"] = 0 });
         if (method != "subscribe")
             return;
-        // A snapshot of the book or ticker on subscribe; trades come as they happen.
+        // A snapshot of the book, ticker or price on subscribe; trades come as they happen.
+        PublishPrices(channels);
         foreach (string c in channels)
         {
             var parts = c.Split('.');

@@ -4,8 +4,8 @@ namespace CryptoComVendor.API
 	using System.Collections.Generic;
 	using System.Linq;
 	using System.Threading;
-	using CryptoComVendor.API.Common;
-	using CryptoComVendor.API;
+	using global::CryptoComVendor.API.Common;
+	using global::CryptoComVendor.API;
 	using TradingPlatform.BusinessLayer;
 	using TradingPlatform.BusinessLayer.Integration;
 	using TradingPlatform.BusinessLayer.Utils;
