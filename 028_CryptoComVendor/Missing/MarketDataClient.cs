@@ -35,6 +35,7 @@ namespace CryptoComVendor.Protocol.V2
                     {
                         Id = (string)item["id"], Base = (string)item["base"], Quote = (string)item["quote"],
                         PriceTickSize = (double?)item["tick_size"], IsIndex = (bool?)item["is_index"] ?? false,
+                        MarginTradingEnabled = (bool?)item["margin_trading_enabled"] ?? false,
                     };
                 if (stream == null)
                 {
@@ -153,10 +154,5 @@ namespace CryptoComVendor.Protocol.V2
                     Open = (double)c["o"], High = (double)c["h"], Low = (double)c["l"], Close = (double)c["c"], Volume = (double)c["v"],
                 }).ToList();
         }
-    }
-
-    internal class DerivativeMarketDataClient : MarketDataClient
-    {
-        public DerivativeMarketDataClient(DerivativePublicApi api) : base(api, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
     }
 }

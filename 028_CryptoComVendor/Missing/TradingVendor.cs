@@ -52,7 +52,7 @@ namespace 냶
     }
 
     /// <summary>The account's balance: the part's AccountBalance (user.balance, account summary).</summary>
-    internal class 냶납 : AccountBalance
+    internal class 냶납 : AccountBalance, CryptoComVendor.Entity.ICryptoComAccount
     {
         public string FormattedCurrency => Currency;
         public double Cash => Balance;
@@ -74,7 +74,9 @@ namespace 냶
     {
         private readonly 냶냴 client;
 
-        protected 냶난(냶냴 client) : base(client.Api, SymbolType.Futures, s => new DerivativesApiClient(s)) => this.client = client;
+        protected 냶난(냶냴 client) : this(client, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
+
+        protected 냶난(냶냴 client, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(client.Api, symbolType, createStream) => this.client = client;
 
         protected Dictionary<string, ExchangeSymbol> 냵냍 => symbols;
 
@@ -140,7 +142,7 @@ namespace 넌
 
         internal virtual 냶.냶넌 낒(string symbolId) => GetSymbol(symbolId);
 
-        public override bool ContainsSymbol(string symbolId) => 낿(symbolId);
+        internal override bool ContainsSymbol(string symbolId) => 낿(symbolId);
 
         protected MessageAsset 낭(string currency) => new MessageAsset { Id = currency, Name = currency };
 
@@ -256,7 +258,7 @@ namespace 넌
         internal static CryptoComPeriod 낿(Period period) => Enum.GetValues<CryptoComPeriod>()[Array.IndexOf(Periods, period)];
 
         /// <summary>The platform's periods in CryptoComPeriod's order.</summary>
-        private static readonly Period[] Periods = [Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.HOUR6,
+        internal static readonly Period[] Periods = [Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.HOUR6,
             Period.HOUR12, Period.DAY1, Period.WEEK1, new Period(BasePeriod.Week, 2), Period.MONTH1];
     }
 }
