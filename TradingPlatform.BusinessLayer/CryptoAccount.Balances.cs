@@ -7,6 +7,14 @@ public partial class CryptoAccount
     /// <summary>A balance was added (BalanceUpdate) or its values changed (ValuesUpdate).</summary>
     public event EventHandler<CryptoAccountEventArgs> BalanceUpdated;
 
+    /// <summary>The account's balance of that asset (false where it holds none).</summary>
+    public bool TryGetAssetBalances(string assetId, out CryptoAssetBalances balances)
+    {
+        lock (this.Balances)
+            balances = this.Balances.FirstOrDefault(b => b.AssetId == assetId);
+        return balances != null;
+    }
+
     /// <summary>
     /// Applies a vendor's balance message: the asset's balance is updated in place, or added when the account does not
     /// hold that asset yet; then BalanceUpdated is raised with the reason.

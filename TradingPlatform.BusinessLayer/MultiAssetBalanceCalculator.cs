@@ -89,7 +89,7 @@ public class MultiAssetBalanceCalculator : IBalanceCalculator
     protected virtual double CalculateQuantity(double total, double fillPrice) => total / fillPrice;
 
     /// <summary>The price set for the calculation, else the order's limit or trigger price, else the market's side.</summary>
-    private double GetFillPrice()
+    protected double GetFillPrice()
     {
         var p = this.RequestParameters;
         if (!double.IsNaN(this.CurrentFillPrice))

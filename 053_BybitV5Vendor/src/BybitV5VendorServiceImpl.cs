@@ -1071,7 +1071,7 @@ internal class BybitV5VendorServiceImpl : Vendor
         };
     }
 
-    protected virtual IBalanceCalculator? CreateBalanceCalculator(Symbol symbol, Account account)
+    protected override IBalanceCalculator? CreateBalanceCalculator(Symbol symbol, Account account)
     {
         return null;
     }

@@ -454,6 +454,11 @@ public class BybitVendor : Vendor
         return _client?.GetMarginInfo(orderRequestParameters);
     }
 
+    protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
+    {
+        return (_client as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+    }
+
     public override void SendCustomRequest(RequestParameters parameters)
     {
         _client?.SendCustomRequest(parameters);

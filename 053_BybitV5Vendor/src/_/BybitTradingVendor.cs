@@ -899,7 +899,6 @@ namespace 낗
         }
 
         /// <inheritdoc />
-#if BALANCE_CALCULATORS
         public override MarginInfo GetMarginInfo(OrderRequestParameters orderRequestParameters)
         {
             if (orderRequestParameters.Symbol.SymbolType != SymbolType.Futures &&
@@ -932,7 +931,6 @@ namespace 낗
                 new SettingItemLabel(a.k.낻(), BybitOrderCostInfo.FormatLeverage(stringBuilder, data.Leverage))
             });
         }
-#endif
 
         /// <inheritdoc />
         public override PnL CalculatePnL(PnLRequestParameters parameters)
@@ -1848,7 +1846,6 @@ namespace 낗
         }
 
         /// <inheritdoc />
-#if BALANCE_CALCULATORS
         protected override IBalanceCalculator CreateBalanceCalculator(TradingPlatform.BusinessLayer.Symbol symbol, Account account)
         {
             switch (symbol.SymbolType)
@@ -1874,7 +1871,6 @@ namespace 낗
 
             return base.CreateBalanceCalculator(symbol, account);
         }
-#endif
 
         /// <summary>
         /// Refreshes the cross-rate cache by fetching the latest prices from the Bybit API for SPOT category.

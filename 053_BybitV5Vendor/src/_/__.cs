@@ -6,7 +6,6 @@ namespace 낗
     using TradingPlatform.BusinessLayer;
     using BybitV5Vendor;
 
-#if BALANCE_CALCULATORS // left out: the balance calculators need the order entry's calculator framework, which is not in the build; with them their order-cost figures (used only by the margin info left out in 낗냝)
     internal class BybitInverseMarginCalculator : BybitMarginCalculatorBase
     {
         public BybitInverseMarginCalculator(ISymbolLookup vendor) : base(vendor)
@@ -644,7 +643,7 @@ namespace 낗
             // Isolated margin uses its own leverage set, and every other mode uses the cross
             // settings.
             BybitLeverage leverage =
-              symbol.MarginMode == BybitMarginMode.IsolatedMargin
+              symbol.MarginMode == BybitMarginMode.Isolated
               ? symbol.IsolatedLeverage
               : symbol.CrossLeverage;
 
@@ -657,7 +656,7 @@ namespace 낗
             {
                 // Merged single position mode has one leverage for both sides. Hedge modes pick
                 // long or short by the order side.
-                case BybitPositionMode.MergedSingle:
+                case BybitPositionMode.OneWay:
                     return leverage.Common;
                 default:
                     if (side == Side.Buy)
@@ -764,7 +763,6 @@ namespace 낗
               .ToString();
         }
     }
-#endif
     
     internal class BybitLimitOrderType : LimitOrderType
     {
