@@ -1,6 +1,6 @@
 // Stands in for: the Bybit V5 account and trading side, for 053's vendor. Signed REST routes (the X-BAPI-* headers
 // checked as in BybitServer.cs): /v5/user/query-api (the key's account), /v5/account/info, /v5/account/fee-rate,
-// /v5/order/realtime (the open orders), /v5/position/list (the positions of linear contracts); public /v5/market/tickers and /v5/market/recent-trade (from the trades
+// /v5/order/realtime (the open orders), /v5/position/list (the positions of linear contracts, flat ones with their leverage); public /v5/market/tickers and /v5/market/recent-trade (from the trades
 // published to it). Streams: /v5/private (auth with the key's HMAC of "GET/realtime"+expires, then order, execution
 // and wallet pushes) and /v5/trade (auth, then order.create / order.cancel). Orders are checked against the
 // instrument and the wallet (a buy locks price x quantity of the quote coin, a sell the quantity of the base coin);
@@ -167,6 +167,10 @@ public partial class BybitServer
                 {
                     foreach (var position in positions.Values.Where(p => (string)p["category"] == q["category"]))
                         list.Add(position.DeepClone());
+                    // a contract without a position is listed flat (size 0) with its leverage, as the exchange lists it
+                    if (q["category"] == "linear")
+                        foreach (var instrument in Instruments("linear").Where(i => !positions.ContainsKey((string)i["symbol"])))
+                            list.Add(Fill((string)instrument["symbol"], 0, 0, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()));
                 }
                 return Ok(new JsonObject { ["category"] = q["category"], ["list"] = list, ["nextPageCursor"] = "" });
             }

@@ -28,6 +28,7 @@ public sealed class BybitFixture : IDisposable
         AddInstruments(Server);
         History.AddFile("instruments", "Id,Name,LocalId,FeedName\nH1,BTC/USDT,BTCUSDT_SPOT,{BybitFeedName} spot\nH2,ETH/USDT,ETHUSDT_SPOT,other feed\n");
         Server.SetBalance("BTC", 2);
+        Server.SetBalance("USDT", 1019);
 
         // The implementation connects 064's external history source, which looks its vendor (016's history vendor) up
         // among all the program's vendors; describing BybitVendor runs its guard and would end the test host. The core
