@@ -28,6 +28,9 @@ namespace 냎
                 new DeribitVendor.API.DeribitStopMarketOrderType(tifs),
             };
         }
+
+        /// <summary>The order forms' calculator: the part's, for every symbol.</summary>
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new DeribitBalanceCalculator();
     }
 
     /// <summary>A pending request with the method it asked.</summary>

@@ -70,6 +70,7 @@ public sealed class BehindGuardDeribitVendor : Vendor
     public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token) => vendor.GetCryptoAssetBalances(token);
     public override PnL CalculatePnL(PnLRequestParameters p) => vendor.CalculatePnL(p);
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => vendor?.GetAllowedOrderTypes(token);
+    protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => (vendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
     public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => vendor?.GetPendingOrders(token);
     public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => vendor?.GetPositions(token);
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters p) => vendor?.PlaceOrder(p);

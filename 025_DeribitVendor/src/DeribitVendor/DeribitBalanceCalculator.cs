@@ -161,7 +161,7 @@ class DeribitBalanceCalculator : CryptoBalanceCalculator
         if(CurrentBalance == null)
             return base.GetTotalLinkText();
 
-        return CurrentBalance.Asset.FormatPriceWithCurrency(GetBalanceAvailableForTrading(), includeSpaceBetweenValueAndCurrency: true);
+        return CurrentBalance.Asset.FormatPriceWithCurrency(GetBalanceAvailableForTrading(), true);
     }
 
     protected override void OnLinkAction(object obj)

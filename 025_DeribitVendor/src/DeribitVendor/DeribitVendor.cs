@@ -275,6 +275,11 @@ namespace DeribitVendor
             return vendor?.GetAllowedOrderTypes(token);
         }
 
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
+        {
+            return (vendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+        }
+
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
         {
             return vendor?.GetPendingOrders(token);
