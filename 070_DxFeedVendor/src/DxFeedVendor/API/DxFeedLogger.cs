@@ -42,7 +42,7 @@ namespace DxFeedVendor.API
         {
             // Formatting and the file write are queued to the buffered processor rather than done
             // on the caller's thread.
-            this.bufferedProcessor.Add(() =>
+            this.bufferedProcessor.Push(() =>
             {
                 // The "O" format gives a round-trip ISO 8601 timestamp. Fields are tab-separated
                 // Name:value pairs.

@@ -27,7 +27,7 @@ namespace DxFeedVendor.API
 		/// </summary>
 		internal bool HasSubscription { get => DXFEED_SUBSCRIBERS.Count > 0; }
 		internal int Count => DXFEED_SUBSCRIBERS.Count;
-		internal Logger Logger { get; }
+		internal DxFeedLogger Logger { get; }
 		public IDxSubscription OrderBookSubscription { get; internal set; }
 		internal OrderBookReconstructor OrderBookReconstructor { get; private set; }
 		internal bool UseOrderBookReconstructor { get; set; }
