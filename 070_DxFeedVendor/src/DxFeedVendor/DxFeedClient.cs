@@ -1041,7 +1041,7 @@ namespace DxFeedVendor
                                 break;
                             }
                             subscriber.UseOrderBookReconstructor = true;
-                            subscriber.OrderBookReconstructor.OnOrder(order);
+                            subscriber.OrderBookReconstructor.Push(order);
                             break;
                     }
                 }

@@ -38,8 +38,8 @@ namespace DxFeedVendor
         public IDxSubscription Subscription { get; private set; }
         public bool HasSubscribers => subscribers.Count > 0;
 
-        internal event NewOrderSnapsShotArrived newOrderSnapshotArrived;
-        internal event NewOrderIncreamentalArrived newOrderIncreamentalArrived;
+        internal event OnOrderBookSnapshotHandler newOrderSnapshotArrived;
+        internal event OnOrderBookUpdateHandler newOrderIncreamentalArrived;
 
         public OrderbookSubscriber(Func<IDxIncOrderSnapshotListener, IDxSubscription> creator, string baseSymbol, OrderSource orderSource)
         {

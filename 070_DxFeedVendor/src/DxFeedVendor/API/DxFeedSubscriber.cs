@@ -29,7 +29,7 @@ namespace DxFeedVendor.API
 		internal int Count => DXFEED_SUBSCRIBERS.Count;
 		internal DxFeedLogger Logger { get; }
 		public IDxSubscription OrderBookSubscription { get; internal set; }
-		internal OrderBookReconstructor OrderBookReconstructor { get; private set; }
+		internal DxFeedOrderBookReconstructor OrderBookReconstructor { get; private set; }
 		internal bool UseOrderBookReconstructor { get; set; }
 		internal OrderSource OrderBookSource { get; set; }
 		public bool IsExternalTradingHours { get; internal set; } = false;
@@ -43,7 +43,7 @@ namespace DxFeedVendor.API
 		{
 			Symbol = symbol;
 			SymbolId = symbol.ToString();
-			OrderBookReconstructor = new OrderBookReconstructor(symbol);
+			OrderBookReconstructor = new DxFeedOrderBookReconstructor(symbol);
 			DXFEED_SUBSCRIBERS = [];
 			UseOrderBookReconstructor = false;
 			OrderBookSource = OrderSource.EMPTY;
