@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using com.dxfeed.api.candle;
 using com.dxfeed.api;
 using com.dxfeed.api.events;
-using 냡;
 
 namespace DxFeedVendor.API
 {
