@@ -21,6 +21,12 @@ public sealed class DxFeedVendorTests
         Assert.Equal("E-mini S&P 500 Mar 2025", front.Description);
         Assert.Contains(symbols, s => s.Id == "/ESM25:XCME");
         Assert.Contains(symbols, s => s.Id == "/ES:XCME");
+
+        // its sessions from the schedule service: weekdays 14:30-21:00 UTC, the weekend none
+        var monday = new DateTime(2025, 1, 6, 0, 0, 0, DateTimeKind.Utc);
+        var session = Assert.Single(front.CurrentSessionsInfo.GetSessionsForDate(monday));
+        Assert.Equal((monday.AddHours(14.5), monday.AddHours(21)), (session.OpenTime, session.CloseTime));
+        Assert.Empty(front.CurrentSessionsInfo.GetSessionsForDate(monday.AddDays(-1)));
     }
 
     [Fact]
