@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using com.dxfeed.api.candle;
 using com.dxfeed.api;
 using com.dxfeed.api.events;
-using 냡;
 
 namespace DxFeedVendor.API
 {
@@ -27,9 +26,9 @@ namespace DxFeedVendor.API
 		/// </summary>
 		internal bool HasSubscription { get => DXFEED_SUBSCRIBERS.Count > 0; }
 		internal int Count => DXFEED_SUBSCRIBERS.Count;
-		internal Logger Logger { get; }
+		internal DxFeedLogger Logger { get; }
 		public IDxSubscription OrderBookSubscription { get; internal set; }
-		internal OrderBookReconstructor OrderBookReconstructor { get; private set; }
+		internal DxFeedOrderBookReconstructor OrderBookReconstructor { get; private set; }
 		internal bool UseOrderBookReconstructor { get; set; }
 		internal OrderSource OrderBookSource { get; set; }
 		public bool IsExternalTradingHours { get; internal set; } = false;
@@ -43,7 +42,7 @@ namespace DxFeedVendor.API
 		{
 			Symbol = symbol;
 			SymbolId = symbol.ToString();
-			OrderBookReconstructor = new OrderBookReconstructor(symbol);
+			OrderBookReconstructor = new DxFeedOrderBookReconstructor(symbol);
 			DXFEED_SUBSCRIBERS = [];
 			UseOrderBookReconstructor = false;
 			OrderBookSource = OrderSource.EMPTY;
