@@ -2,6 +2,11 @@ using TradingPlatform.PresentationLayer.Plugins.VerticalTable;
 
 namespace Panels.Tests;
 
+// Alone: other panels' tests update the shared test account, and an update seen mid-populate refills the table twice.
+[CollectionDefinition(nameof(AccountDetailsPanelTests), DisableParallelization = true)]
+public class AccountDetailsPanelCollection { }
+
+[Collection(nameof(AccountDetailsPanelTests))]
 public class AccountDetailsPanelTests
 {
     [Fact]
