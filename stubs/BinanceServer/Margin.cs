@@ -1,7 +1,7 @@
 // Stands in for the exchange's cross margin REST API (/sapi/v1/margin, signed) for tests: the cross margin pairs, the
 // margin account (its assets as the account's balances, nothing borrowed), an empty isolated margin account, listen
-// tokens (their streams subscribed on the WebSocket API), and margin orders settled against the balances as spot orders
-// are. On 127.0.0.1 (the server's own listener).
+// tokens (their streams subscribed on the WebSocket API), margin orders settled against the balances as spot orders
+// are, and the order and trade history (a filled order is one trade). On 127.0.0.1 (the server's own listener).
 using System.Collections.Concurrent;
 using System.Text.Json.Nodes;
 using static BinanceServer.MarketState;
@@ -38,6 +38,13 @@ public sealed partial class BinanceTestServer
         Rest("GET", "/sapi/v1/margin/openOrders", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, MarginMarket, false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)MarginOrder(o)).ToArray())));
         Rest("GET", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.QueryOrder(a, MarginMarket, p))));
         Rest("POST", "/sapi/v1/margin/order", 6, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.NewOrder(a, MarginMarket, p, Now, false))));
+        Rest("GET", "/sapi/v1/margin/allOrders", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.History(a, MarginMarket, p, false).Select(o => (JsonNode)MarginOrder(o)).ToArray())));
+        Rest("GET", "/sapi/v1/margin/myTrades", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.History(a, MarginMarket, p, true).Select(o => (JsonNode)new JsonObject
+        {
+            ["symbol"] = o.Symbol, ["id"] = o.OrderId, ["orderId"] = o.OrderId, ["price"] = D(o.QuoteQuantity / o.ExecutedQuantity),
+            ["qty"] = D(o.ExecutedQuantity), ["quoteQty"] = D(o.QuoteQuantity), ["commission"] = "0", ["commissionAsset"] = Trading.GetSymbol(o.Symbol).QuoteAsset,
+            ["time"] = o.UpdateTime, ["isBuyer"] = o.Side == "BUY", ["isMaker"] = false, ["isBestMatch"] = true, ["isIsolated"] = false,
+        }).ToArray())));
         Rest("DELETE", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.CancelOrder(a, MarginMarket, p, Now, false))));
     }
 

@@ -162,6 +162,20 @@ public sealed class TradingState
                    ?? throw new ApiError(400, -2013, "Order does not exist.");
     }
 
+    /// <summary>
+    /// The account's orders of a symbol from startTime on, oldest first, at most limit (500 when not sent): all of them,
+    /// or with fills only the filled ones (a fill is one trade, at its update time).
+    /// </summary>
+    public ServerOrder[] History(Account account, string marketName, IDictionary<string, string> p, bool fills)
+    {
+        var s = GetSymbol(Get(p, "symbol"));
+        var from = (long)(Dec(p, "startTime") ?? 0);
+        lock (locker)
+            return account.Orders.Where(o => o.Market == marketName && !o.IsConditional && o.Symbol == s.Symbol && (!fills || o.ExecutedQuantity > 0))
+                .Select(o => (Order: o, Time: fills ? o.UpdateTime : o.Time)).Where(x => x.Time >= from).OrderBy(x => x.Time)
+                .Take((int)(Dec(p, "limit") ?? 500)).Select(x => x.Order).ToArray();
+    }
+
     public int OrderCount(Account account)
     {
         lock (locker)

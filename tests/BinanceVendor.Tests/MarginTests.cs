@@ -114,4 +114,27 @@ public sealed class MarginTests
         Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
         Assert.Contains("insufficient balance", placed.Message);
     }
+
+    // History loader (낙넂 over the per-symbol period loader 낙낛): the margin account's fills come back from myTrades, oldest first.
+    [Fact]
+    public void Loads_the_margin_trades_history_oldest_first()
+    {
+        var connection = Trading();
+        var ids = new List<string>();
+        for (var i = 0; i < 2; i++)
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+                OrderTypeId = OrderType.Market, Quantity = 0.01, TimeInForce = TimeInForce.GTC,
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            ids.Add(placed.OrderId);
+        }
+
+        var trades = Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddMinutes(1) }, connection.Id);
+
+        Assert.Equal(ids, trades.Select(t => t.OrderId).ToList());
+        Assert.Contains("GET /sapi/v1/margin/myTrades", fixture.Server.Requests);
+    }
 }

@@ -181,7 +181,6 @@ namespace 낗
                 return new 낙.낙나(this.낒냺냻.Cache, benifit);
             }
 
-#if BINANCE_HISTORY_LOADER
 
             // Unlike coin futures, the start time here is passed through without clamping.
             낙.낙냫<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
@@ -194,7 +193,7 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.낒냺냜.UserTradesPerRequestLimit
                 },
-                cancellationToken: welvanix.Token);
+                BinanceRequestPriority.Normal, welvanix.Token);
 
                 task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
 
@@ -211,14 +210,13 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.낒냺냜.OrdersHistoryPerRequestLimit
                 },
-                cancellationToken: welvanix.Token);
+                BinanceRequestPriority.Normal, welvanix.Token);
 
                 task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
 
                 return task;
             };
 
-#endif
             this.낒냺낫 = new 낗날(this.낒냺낾)
             {
                 ApiClient = this.낒냺냝,
@@ -227,10 +225,8 @@ namespace 낗
                 SymbolVendor = this.낒냺낔,
                 MaxBorrowableProvider = benifit,
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
-#if BINANCE_HISTORY_LOADER
                 AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
                 AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
-#endif
                 AccountStreamProcessor = this.낒냺냱
             };
 

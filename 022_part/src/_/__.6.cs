@@ -232,7 +232,6 @@ namespace 낗
 #endif
             }
 
-#if BINANCE_HISTORY_LOADER
             // Account history is never requested from more than 180 days before now. For example,
             // a start time of 0 is raised to now minus 15,552,000,000 ms.
             long reserveHistoryTimeMs = (long)TimeSpan.FromDays(180).TotalMilliseconds;
@@ -252,7 +251,7 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.낒냺냜.UserTradesPerRequestLimit
                 },
-                cancellationToken: welvanix.Token);
+                BinanceRequestPriority.Normal, welvanix.Token);
 
                 // The linked source is disposed once the task finishes, whatever the outcome.
                 // CancellationToken.None makes sure this continuation always runs.
@@ -272,14 +271,13 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.낒냺냜.OrdersHistoryPerRequestLimit
                 },
-                cancellationToken: welvanix.Token);
+                BinanceRequestPriority.Normal, welvanix.Token);
 
                 task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
 
                 return task;
             };
 
-#endif
             this.낒냺낫 = new 낗냼(this.낒냺낾)
             {
                 ApiClient = this.낒냺냝,
@@ -288,10 +286,8 @@ namespace 낗
                 SymbolVendor = this.낒냺낔,
                 AccountCalculator = new 낗낙(this.낒냺냻),
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
-#if BINANCE_HISTORY_LOADER
                 AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
                 AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
-#endif
                 AccountStreamProcessor = this.낒냺냱
             };
 
