@@ -57,14 +57,14 @@ public sealed partial class ConnectionsManager
 
     /// <summary>
     /// Creates a connection from a listed connection with its own copy of the vendor's settings: the vendor's
-    /// defaults (GetConnectionParameters), then the listed connection's values, then the user's values, matched by name
-    /// within their groups.
+    /// defaults (GetConnectionParameters), then the listed connection's values (with copies of its own settings the
+    /// defaults lack), then the user's values, matched by name within their groups.
     /// </summary>
     public Connection CreateConnection(ConnectionInfo info, IList<SettingItem> userSettings)
     {
         var vendorType = this.FindVendorType(info.VendorName);
         var settings = (vendorType == null ? null : GetMetaData(vendorType)?.GetConnectionParameters?.Invoke()) ?? new List<SettingItem>();
-        CopyValues(info.Settings, settings);
+        CopyValues(info.Settings, settings, true);
         CopyValues(userSettings, settings);
 
         var copy = new ConnectionInfo
@@ -93,7 +93,7 @@ public sealed partial class ConnectionsManager
     }
 
     /// <summary>Sets the values of the target's settings from the source's settings of the same name (groups by their items).</summary>
-    private static void CopyValues(IEnumerable<SettingItem> source, IList<SettingItem> target)
+    private static void CopyValues(IEnumerable<SettingItem> source, IList<SettingItem> target, bool addMissing = false)
     {
         if (source == null || target == null)
             return;
@@ -102,10 +102,14 @@ public sealed partial class ConnectionsManager
         {
             var targetItem = target.FirstOrDefault(t => t != null && sourceItem != null && t.Name == sourceItem.Name);
             if (targetItem == null)
+            {
+                if (addMissing && sourceItem != null)
+                    target.Add(sourceItem.GetCopy());
                 continue;
+            }
 
             if (targetItem is SettingItemGroup && sourceItem is SettingItemGroup)
-                CopyValues(sourceItem.Value as IEnumerable<SettingItem>, targetItem.Value as IList<SettingItem>);
+                CopyValues(sourceItem.Value as IEnumerable<SettingItem>, targetItem.Value as IList<SettingItem>, addMissing);
             else
                 targetItem.Value = sourceItem.Value;
         }

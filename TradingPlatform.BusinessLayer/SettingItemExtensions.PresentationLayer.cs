@@ -5,6 +5,9 @@ public static partial class SettingItemExtensions
     /// <summary>The value of the setting of that name as T (the type's default where there is none).</summary>
     public static T GetValue<T>(this IList<SettingItem> items, string name) => items.TryGetValue(name, out T value) ? value : default;
 
+    /// <summary>As GetValue, over any sequence of settings (a relation's parents).</summary>
+    public static T GetValue<T>(this IEnumerable<SettingItem> items, string name) => items.TryGetValue(name, out T value) ? value : default;
+
     /// <summary>The settings with those of every inner group after their group, depth first.</summary>
     public static IEnumerable<SettingItem> ExpandGroups(this IEnumerable<SettingItem> items)
     {

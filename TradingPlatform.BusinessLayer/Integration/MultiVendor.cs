@@ -118,6 +118,8 @@ public abstract class MultiVendor : Vendor
 
     public override PnL CalculatePnL(PnLRequestParameters parameters) => (this.tradingVendor as Vendor)?.CalculatePnL(parameters) ?? base.CalculatePnL(parameters);
 
+    public override IList<MessageAccountOperation> GetAccountOperations(CancellationToken token) => (this.tradingVendor as Vendor)?.GetAccountOperations(token) ?? base.GetAccountOperations(token);
+
     protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => (this.tradingVendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
 
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => this.tradingVendor != null ? this.tradingVendor.PlaceOrder(parameters) : base.PlaceOrder(parameters);

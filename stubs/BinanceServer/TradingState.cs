@@ -29,6 +29,8 @@ public sealed class Balance
 {
     public decimal Free { get; set; }
     public decimal Locked { get; set; }
+    /// <summary>What the margin account owes of the asset (lent to it, counted in Free).</summary>
+    public decimal Borrowed { get; set; }
 }
 
 public sealed class Account
@@ -53,6 +55,9 @@ public sealed class TradingState
     private long nextOrderId = 1000;
 
     public TradingState(MarketState market) => this.market = market;
+
+    /// <summary>The margin orders' side effects (sideEffectType) that borrow what the order lacks.</summary>
+    public HashSet<string> BorrowingSideEffects { get; } = new(StringComparer.Ordinal) { "MARGIN_BUY", "AUTO_BORROW_REPAY" };
 
     public Account AddAccount(string apiKey, string secretKey, IDictionary<string, decimal> balances)
     {
@@ -119,6 +124,11 @@ public sealed class TradingState
             {
                 var best = side == "BUY" ? market.BestAsk(s) : market.BestBid(s);
                 var crosses = type == "MARKET" || (side == "BUY" ? price >= best : price <= best);
+                if (marketName == "margin" && BorrowingSideEffects.Contains(Get(p, "sideEffectType") ?? ""))
+                {
+                    var (asset, need) = side == "BUY" ? (s.QuoteAsset, quantity * (crosses ? best : order.Price)) : (s.BaseAsset, quantity);
+                    Borrow(account, asset, need - GetBalance(account, asset).Free);
+                }
                 if (marketName is "spot" or "margin")
                     Settle(account, s, order, crosses, best);
                 else if (crosses)
@@ -174,6 +184,34 @@ public sealed class TradingState
             return account.Orders.Where(o => o.Market == marketName && !o.IsConditional && o.Symbol == s.Symbol && (!fills || o.ExecutedQuantity > 0))
                 .Select(o => (Order: o, Time: fills ? o.UpdateTime : o.Time)).Where(x => x.Time >= from).OrderBy(x => x.Time)
                 .Take((int)(Dec(p, "limit") ?? 500)).Select(x => x.Order).ToArray();
+    }
+
+    /// <summary>Lends the margin account an amount of the asset (nothing where it is not positive).</summary>
+    public void Borrow(Account account, string asset, decimal amount)
+    {
+        lock (locker)
+        {
+            if (amount <= 0)
+                return;
+            var balance = GetBalance(account, asset);
+            balance.Free += amount;
+            balance.Borrowed += amount;
+        }
+    }
+
+    /// <summary>Pays back an amount of the asset's loan from its free balance.</summary>
+    public void Repay(Account account, string asset, decimal amount)
+    {
+        lock (locker)
+        {
+            var balance = GetBalance(account, asset);
+            if (amount <= 0 || amount > balance.Borrowed)
+                throw new ApiError(400, -3015, "Repayment amount exceeds the borrowed amount.");
+            if (amount > balance.Free)
+                throw new ApiError(400, -3041, "Balance is not enough.");
+            balance.Free -= amount;
+            balance.Borrowed -= amount;
+        }
     }
 
     public int OrderCount(Account account)

@@ -6,7 +6,7 @@ namespace BinanceVendor.Tests;
 /// <summary>
 /// The margin profile ("{냩}", on the spot builder's endpoints, so on the spot collection's replacement exchange): its
 /// market data connection lists the cross margin pairs; as a trading connection (connection type "{냡}", with keys) its
-/// margin account holds 10000 USDT and 1 BTC, its stream subscribed with a listen token.
+/// margin account holds 10000 USDT and 1 BTC, its stream subscribed with a listen token; auto-borrowing is on.
 /// </summary>
 [Collection(SpotCollection.Name)]
 public sealed class MarginTests
@@ -49,6 +49,7 @@ public sealed class MarginTests
                     new SettingItemString("{넌냉}", ApiKey, 0),
                     new SettingItemPassword("{넌넆}", new PasswordHolder(SecretKey, false, null), 0),
                 }, 0),
+                new SettingItemGroup("{넑}", new List<SettingItem> { new SettingItemBoolean("{냗}", true, 0) }, 0), // auto-borrowing on
             });
         }
     }
@@ -136,5 +137,52 @@ public sealed class MarginTests
 
         Assert.Equal(ids, trades.Select(t => t.OrderId).ToList());
         Assert.Contains("GET /sapi/v1/margin/myTrades", fixture.Server.Requests);
+    }
+
+    // Auto-borrowing (the margin factory 낗낷 asks its calculator 낙나): a sell of more BTC than the account holds goes with the
+    // borrowing side effect, and the exchange lends what the order lacks.
+    [Fact]
+    public void Auto_borrowing_borrows_what_a_margin_order_lacks()
+    {
+        var connection = Trading();
+        fixture.Server.Trading.BorrowingSideEffects.Add("{낒냒}"); // the vendor's borrowing side effect is a hidden string: its marker
+        fixture.Server.Trading.TryGetAccount(ApiKey, out var account);
+        var held = account.Balances["BTC"].Free;
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Sell,
+            OrderTypeId = OrderType.Limit, Price = 40000, Quantity = (double)held + 1, TimeInForce = TimeInForce.GTC,
+            AdditionalParameters = new List<SettingItem> { new SettingItemString("{낒냍}", "{낒냉}"), new SettingItemString("{낒낖}", "{낒넊}") },
+        });
+
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        Assert.Equal(1m, account.Balances["BTC"].Borrowed);
+    }
+
+    // Borrow and repay (the margin vendor's account operations, as the platform runs them): a loan of USDT raises the margin
+    // account's free and owed USDT, repaying it takes both back.
+    [Fact]
+    public void Borrows_and_repays_through_the_account_operations()
+    {
+        var connection = Trading();
+        fixture.Server.Trading.TryGetAccount(ApiKey, out var account);
+        var usdt = account.Balances["USDT"];
+        var before = (usdt.Free, usdt.Borrowed);
+
+        RunOperation(connection, "{cBorrow}", 500);
+        Assert.Equal((before.Free + 500, before.Borrowed + 500), (usdt.Free, usdt.Borrowed));
+
+        RunOperation(connection, "{cRepay}", 500);
+        Assert.Equal(before, (usdt.Free, usdt.Borrowed));
+    }
+
+    private static void RunOperation(Connection connection, string name, double amount)
+    {
+        var operation = connection.BusinessObjects.AccountOperations.Single(o => o.Name == name);
+        var settings = operation.Settings.Select(s => s.GetCopy()).ToList();
+        settings.GetItemByName("{cAsset}").Value = "USDT";
+        settings.GetItemByName("{cAmount}").Value = amount;
+        operation.Execute(settings);
     }
 }

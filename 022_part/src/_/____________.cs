@@ -13,9 +13,7 @@ namespace 낗
     /// isolated flag on open orders.
     /// </summary>
     internal class 낗낷 : 낙.낙널 {
-#if BINANCE_BALANCE_CALCULATORS
         private 낙.낙나 maxBorrowableCalculator;
-#endif
         public 낗낷(낙.낙낱 context) : base(context) { }
         /// <summary>
         /// Until this is called the calculator stays null, and order creation then skips automatic
@@ -24,11 +22,9 @@ namespace 낗
         public void 낿(BinanceVendor.Business.BinanceMaxBorrowableProvider provider) {
             // AsyncBehavior is off, so the calculator's values are ready as soon as Populate
             // returns; order building reads them right afterwards.
-#if BINANCE_BALANCE_CALCULATORS
             maxBorrowableCalculator = new 낙.낙나(낒넆냗.Cache, provider) {
                 AsyncBehavior = false,
             };
-#endif
         }
         public override MessageSymbol 낭(BinanceSymbol symbol) {
             var message = base.낭(symbol);
@@ -168,7 +164,6 @@ namespace 낗
             var query = base.낿(parameters);
             query.SideEffectType = 낙.낙냽.냶(parameters.AdditionalParameters);
             query.IsIsolated = 낙.낙냽.냯(parameters.AdditionalParameters) == a.co.낒냨();
-#if BINANCE_BALANCE_CALCULATORS
             // Auto-borrow upgrade: when the chosen side effect matches this value and the order
             // needs more than is available, the side effect is switched to the borrowing one.
             if (낒넆냗.Settings.UseAutoBorrowing && query.SideEffectType == a.co.낒넊() && maxBorrowableCalculator != null) {
@@ -182,7 +177,6 @@ namespace 낗
                     query.SideEffectType = a.co.낒냒();
                 }
             }
-#endif
             return query;
         }
         public override BinanceCancelOrderQueryParams 낿(CancelOrderRequestParameters parameters) {

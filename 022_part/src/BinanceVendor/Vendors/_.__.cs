@@ -188,6 +188,14 @@ namespace BinanceVendor.Vendors
 
         #region Override methods
 
+        // 022: the margin account's balances (the account info Connect and the repeater load) reach the platform, as the
+        // spot vendor's do; nothing gave them before (the account showed none).
+        public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
+        {
+            낣(token);
+            return Context.Cache.AccountInfo?.Balances?.Select(b => Factory.낿(b)).ToList() ?? new List<MessageCryptoAssetBalances>();
+        }
+
         private protected override IList<BinanceOrder> 낿(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
         {
             // The base spot/cross orders are fetched first. Isolated orders for each pair are then
@@ -228,7 +236,6 @@ namespace BinanceVendor.Vendors
             return currentOpenOrders;
         }
 
-#if BINANCE_ACCOUNT_OPERATIONS
         public override IList<MessageAccountOperation> GetAccountOperations(CancellationToken token)
         {
             var result = base.GetAccountOperations(token);
@@ -395,7 +402,7 @@ namespace BinanceVendor.Vendors
                 if (symbol == null)
                 {
                     // Isolated type with no symbol yet leaves the asset list empty.
-                    dependentSettingItemSelector.Items = Enumerable.Empty<string>();
+                    dependentSettingItemSelector.Items = [];
                     dependentSettingItemSelector.Value = string.Empty;
 
                     return true;
@@ -423,7 +430,7 @@ namespace BinanceVendor.Vendors
                 }
                 else
                 {
-                    dependentSettingItemSelector.Items = System.Linq.Enumerable.Empty<string>();
+                    dependentSettingItemSelector.Items = [];
                     dependentSettingItemSelector.Value = null;
                 }
 
@@ -501,7 +508,7 @@ namespace BinanceVendor.Vendors
                     var maxBorrowable = GetBorrowableBalance(type, symbol, asset);
 
                     settingItemDoubleWithLink.Value = 0.0;
-                    settingItemDoubleWithLink.Maximum = maxBorrowable?.Amount ?? 0;
+                    settingItemDoubleWithLink.Maximum = (double)(maxBorrowable?.Amount ?? 0);
                     settingItemDoubleWithLink.Dimension = asset;
                     settingItemDoubleWithLink.LinkText = settingItemDoubleWithLink.GetAmountLinkText();
                 });
@@ -610,7 +617,7 @@ namespace BinanceVendor.Vendors
 
                 var maxBorrowable = GetBorrowableBalance(type, symbol, asset);
 
-                settingItemDoubleWithLink.Maximum = maxBorrowable?.Amount ?? 0;
+                settingItemDoubleWithLink.Maximum = (double)(maxBorrowable?.Amount ?? 0);
                 settingItemDoubleWithLink.LinkText = settingItemDoubleWithLink.GetAmountLinkText();
 
                 if (maxBorrowable != null)
@@ -873,7 +880,6 @@ namespace BinanceVendor.Vendors
             PushMessage(MessageDealTicket.CreateInfoDealTicket(CodeLang.cRepay, CodeLangExternalMarketVendor.cRepaidAmountTemplatePlaceholder + amount.RoundToSignificant(asset, -8)));
         }
 
-#endif
         private protected override void 낿(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
         {
             // The order ids are not split by mode. A cancel is sent as non-isolated if any cached
