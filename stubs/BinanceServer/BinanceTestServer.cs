@@ -40,8 +40,9 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
     public ConcurrentQueue<string> Requests { get; } = new();
 
     public string BaseAddress { get; private set; }
-    public string StreamAddress => BaseAddress.Replace("http://", "ws://") + "/stream";
-    public string WsApiAddress => BaseAddress.Replace("http://", "ws://") + "/ws-api/v3";
+    // By host name, as ExchangeServers.LocalServer.WsUrl says why.
+    public string StreamAddress => BaseAddress.Replace("http://127.0.0.1", "ws://localhost") + "/stream";
+    public string WsApiAddress => BaseAddress.Replace("http://127.0.0.1", "ws://localhost") + "/ws-api/v3";
 
     private long Now => new DateTimeOffset(Clock()).ToUnixTimeMilliseconds();
 

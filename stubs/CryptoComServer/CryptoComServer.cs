@@ -39,7 +39,7 @@ public sealed class CryptoComServer : IDisposable
     private readonly List<Session> sessions = new();
 
     public string Url { get; }
-    public string WsUrl => "ws" + Url.Substring(4) + "ws";
+    public string WsUrl => Url.Replace("http://127.0.0.1", "ws://localhost") + "ws"; // by host name, as ExchangeServers.LocalServer.WsUrl says why
     public int HeartbeatsAnswered;
     public IReadOnlyDictionary<string, JObject> Orders => orders;
 
@@ -51,6 +51,7 @@ public sealed class CryptoComServer : IDisposable
         probe.Stop();
         Url = $"http://127.0.0.1:{port}/";
         listener.Prefixes.Add(Url);
+        listener.Prefixes.Add($"http://localhost:{port}/");
         listener.Start();
         _ = Task.Run(Loop);
     }

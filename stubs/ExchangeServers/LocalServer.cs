@@ -140,7 +140,9 @@ public class LocalServer : IDisposable
 
     public string HttpUrl => $"http://127.0.0.1:{Port}";
 
-    public string WsUrl(string path) => $"ws://127.0.0.1:{Port}{path}";
+    // By host name: WebSocket4Net's client (on SuperSocket.ClientEngine 0.9.0) now and then never completes a connect to
+    // an IP address (about 1 in 500 opens under load, stuck in Connecting); to a host name it takes another path that does.
+    public string WsUrl(string path) => $"ws://localhost:{Port}{path}";
 
     public WebSocketSession[] Sessions => sessions.Keys.Where(s => s.IsOpen).ToArray();
 

@@ -212,7 +212,7 @@ public sealed partial class HuobiTestServer
             (form.Version, (string)parameters["signatureVersion"]), (form.Timestamp, (string)parameters["timestamp"])
         }.Select(n => (Name: Uri.EscapeDataString(n.Item1), Value: Uri.EscapeDataString(n.Item2)));
         var query = string.Join("&", signed.OrderBy(n => n.Name, StringComparer.Ordinal).Select(n => n.Name + "=" + n.Value));
-        var text = string.Join(SignatureSeparator, form.Verb, $"127.0.0.1:{Port}", PRIVATE_PATH, query);
+        var text = string.Join(SignatureSeparator, form.Verb, $"localhost:{Port}", PRIVATE_PATH, query);
         var expected = Convert.ToBase64String(HMACSHA256.HashData(Encoding.UTF8.GetBytes(secretKey), Encoding.UTF8.GetBytes(text)));
         return (string)parameters["signature"] == expected ? null : "Signature not valid";
     }

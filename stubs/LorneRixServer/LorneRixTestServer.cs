@@ -70,7 +70,7 @@ public sealed class LorneRixTestServer : IDisposable
 
     public int Port { get; }
     public string RestUrl => $"http://127.0.0.1:{Port}/api";
-    public string WebSocketUrl => $"ws://127.0.0.1:{Port}/v1";
+    public string WebSocketUrl => $"ws://localhost:{Port}/v1"; // by host name, as ExchangeServers.LocalServer.WsUrl says why
 
     /// <summary>The client messages received, by payload kind, in order.</summary>
     public ConcurrentQueue<ClientMessage> Received { get; } = new();

@@ -33,6 +33,7 @@ public sealed class MelviRioTestServer : IDisposable
         Port = ((IPEndPoint)probe.LocalEndpoint).Port;
         probe.Stop();
         listener.Prefixes.Add($"http://127.0.0.1:{Port}/");
+        listener.Prefixes.Add($"http://localhost:{Port}/");
         listener.Start();
         _ = AcceptLoop();
     }
@@ -42,7 +43,7 @@ public sealed class MelviRioTestServer : IDisposable
     public string ClientId { get; }
     public int Port { get; }
     public string AuthUrl => $"http://127.0.0.1:{Port}/api/auth/token";
-    public string WsUrl => $"ws://127.0.0.1:{Port}/ws";
+    public string WsUrl => $"ws://localhost:{Port}/ws"; // by host name, as ExchangeServers.LocalServer.WsUrl says why
     public string Token { get; } = Guid.NewGuid().ToString("N");
     public string WsHeaderName { get; set; } = "X-Ws";
     public string[] Details { get; set; } = { "CME;CBOT", "NYMEX" };

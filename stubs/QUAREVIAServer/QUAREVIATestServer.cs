@@ -72,7 +72,7 @@ public sealed class QUAREVIATestServer : IDisposable
     }
 
     public int Port { get; }
-    public string WebSocketUrl => $"ws://127.0.0.1:{this.Port}/";
+    public string WebSocketUrl => $"ws://localhost:{this.Port}/"; // by host name, as ExchangeServers.LocalServer.WsUrl says why
     public string HttpUrl => $"http://127.0.0.1:{this.Port}";
     public List<ServerContract> Contracts { get; }
 

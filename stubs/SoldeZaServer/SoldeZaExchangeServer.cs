@@ -39,7 +39,7 @@ namespace SoldeZaServer
 
         public int Port { get; private set; }
         public string RestUrl => $"http://127.0.0.1:{Port}{BasePath}";
-        public string WebSocketUrl => $"ws://127.0.0.1:{Port}{BasePath}/ws";
+        public string WebSocketUrl => $"ws://localhost:{Port}{BasePath}/ws"; // by host name, as ExchangeServers.LocalServer.WsUrl says why
 
         private sealed record Session(string Username, string DeviceId);
 

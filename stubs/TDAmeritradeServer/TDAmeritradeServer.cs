@@ -28,7 +28,7 @@ public sealed class TDAmeritradeBroker : LocalServer
 
     public string Token { get; }
     public RouteNames Routes { get; } = new();
-    public string StreamerHost => $"127.0.0.1:{Port}";
+    public string StreamerHost => $"localhost:{Port}"; // by host name, as ExchangeServers.LocalServer.WsUrl says why
     public string AccountId { get; set; } = "123456789";
     public double Cash { get; set; }
     public Dictionary<string, JObject> Instruments { get; } = new();
