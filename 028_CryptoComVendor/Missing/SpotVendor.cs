@@ -25,7 +25,7 @@ namespace 냶
         internal 넌널[] 낿(냶넌 symbol, CryptoComPeriod period, DateTime to, long count, CancellationToken token, out string error) =>
             Rest(() => Api.GetCandles(symbol.Id, period.GetEnumMember(), count, to, token).ToObject<넌널[]>(), out error);
 
-        private static T[] Rest<T>(Func<T[]> call, out string error)
+        internal static T[] Rest<T>(Func<T[]> call, out string error)
         {
             error = null;
             try
