@@ -7,6 +7,11 @@ public partial class Symbol
     /// <summary>A value in points (price units) with the symbol's precision and a unit after it (the ladder's position info).</summary>
     public string GetFormattedPoints(double points, string unit)
         => $"{Math.Round(points, this.Precision).ToString("0.########", CultureInfo.InvariantCulture)} {unit}".TrimEnd();
+
+    /// <summary>The whole book's buy/sell size as a feed reports it (NaN: not reported; the ladder sums its levels).</summary>
+    public double TotalBuyQuantity { get; internal set; } = double.NaN;
+
+    public double TotalSellQuantity { get; internal set; } = double.NaN;
 }
 
 public partial class Symbol

@@ -5,6 +5,7 @@ using Platform.Renderers.LadderView.Model;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingPlatform.PresentationLayer.Renderers.LadderView.Model;
 using TradingPlatform.PresentationLayer.Renderers.Scalper;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Controls;
@@ -72,6 +73,12 @@ public class MarketDepthPanelTests
     private static object Field(MarketDepthControl control, string name)
         => typeof(MarketDepthControl).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(control);
 
+    private static object Get(object o, string property) => o.GetType().GetProperty(property, BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(o);
+
+    private static void Mouse(MarketDepthControl control, string handler, int x, int y)
+        => typeof(ScalperControlBase).GetMethod(handler, BindingFlags.NonPublic | BindingFlags.Instance)!
+            .Invoke(control, [new ScalperMouseNativeEventArgs(new NativeMouseEventArgs(NativeMouseButtons.Left, 1, x, y, 0))]);
+
     // The market depth panel opens on a symbol of a test vendor: its MarketDepthControl follows the symbol's book (ask
     // rows from the best ask up, bid rows from the best bid down, side totals) and draws them in its columns. (The panel
     // asked for an embedded browser, so it had no caption renderer and failed on opening.)
@@ -102,6 +109,49 @@ public class MarketDepthPanelTests
         Assert.Empty(errors);
     });
 
+    // The size columns (src/ScalperColumns' ScalperSizeColumn) total their side of the core's book: the feed reports no
+    // book totals (the symbol's are NaN), so each sums the sizes of its side's levels.
+    [Fact]
+    public void The_size_columns_total_each_side_of_the_book() => ChartPanelClassTests.Branded(() =>
+    {
+        var (vendor, symbol) = Market("MDP3");
+        vendor.SendQuote("MDP3", 99.5, 100);
+        vendor.SendBook("MDP3", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
+        var (panel, control, model) = Open(symbol);
+        for (int i = 0; i < 100 && model.AskItems.Count < 3; i++)
+            Thread.Sleep(50);
+
+        Assert.Equal(10.0, Get(Field(control, "bidSizeColumn"), "TotalValue"));
+        Assert.Equal(15.0, Get(Field(control, "askSizeColumn"), "TotalValue"));
+        panel.Dispose();
+    });
+
+    // A drag down the side scroll bar (src/_'s LadderScrollBarRenderer) moves the rows' window down the book by whole
+    // levels: dragged by the height of 10 levels, the window starts at the 11th level.
+    [Fact]
+    public void A_drag_on_the_scroll_bar_scrolls_the_book_by_levels() => ChartPanelClassTests.Branded(() =>
+    {
+        var (vendor, symbol) = Market("MDP4");
+        vendor.SendQuote("MDP4", 99.5, 100);
+        vendor.SendBook("MDP4", Enumerable.Range(0, 60).Select(i => (99.5 - i * 0.5, 1.0)).ToArray(), Enumerable.Range(0, 60).Select(i => (100 + i * 0.5, 1.0)).ToArray());
+        var (panel, control, model) = Open(symbol);
+        for (int i = 0; i < 100 && model.ItemsCount < 60; i++)
+            Thread.Sleep(50);
+        var bar = (ScalperRendererBase)Field(control, "sideRenderer");
+
+        int x = bar.Rectangle.X + 2, y = bar.Rectangle.Y + 2;
+        double level = (double)bar.Rectangle.Height / model.ItemsCount;
+        Mouse(control, "OnMouseDown", x, y);
+        Mouse(control, "OnMouseMove", x, y + (int)Math.Ceiling(10 * level));
+        Mouse(control, "OnMouseUp", x, y + (int)Math.Ceiling(10 * level));
+
+        Assert.Equal(10, model.LevelTop);
+        for (int i = 0; i < 100 && model.AskItems.FirstOrDefault()?.Price != 105; i++)
+            Thread.Sleep(50);
+        Assert.Equal(105, model.AskItems[0].Price);
+        panel.Dispose();
+    });
+
     // The header's column menu shows a hidden column (the bid prices); the visible columns (but the 2 px divider) share
     // the width again, a fifth each.
     [Fact]
@@ -113,7 +163,7 @@ public class MarketDepthPanelTests
         var price = (ScalperRendererBase)Field(control, "bidPriceColumn");
         Assert.False(price.Visible);
 
-        var item = header.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, 10, 10, 0)).Single(i => i.Text == "{냤넆.Bid}");
+        var item = header.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, 10, 10, 0)).Single(i => i.Text == (string)Get(price, "HeaderText"));
         item.Checked = true;
         item.Action(item);
 

@@ -1,7 +1,9 @@
 // The market-depth control's side columns that the repository lacks (h/mdcontrol, written from MarketDepthControl,
 // which makes one of each per side on the MD data model; drawn row by row as src/_'s market-depth columns do). The
 // separator (냤낫), the cumulative total (냤냳) and the totals row (냤넄) are src/_'s ScalperSeparatorColumn,
-// ScalperQuantityColumn and TotalsRowRenderer (joined in MarketDepthControl.cs). Header texts are markers.
+// ScalperQuantityColumn and TotalsRowRenderer, the size and price columns (냤냉, 냤넆) src/ScalperColumns' ScalperSizeColumn
+// and ScalperPriceColumn (on 냤냿 below), the side strip (냣냈) src/_'s LadderScrollBarRenderer (all joined in
+// MarketDepthControl.cs). Header texts are markers.
 namespace 냤
 {
     using System;
@@ -98,22 +100,17 @@ namespace 냤
         }
     }
 
-    /// <summary>Size column: each level's own size.</summary>
-    internal class 냤냉 : MDValueColumn
+    /// <summary>
+    /// The base of the repository's size and price columns (src/ScalperColumns: ScalperSizeColumn = the control's size
+    /// column, ScalperPriceColumn = its price column): a side column of the MD model under the names they read.
+    /// </summary>
+    internal abstract class 냤냿 : ScalperMarketDepthColumn
     {
-        public 냤냉(ScalperGeneralSettings generalSettings, MDDataModel model, ScalperDataItemType type) : base(generalSettings, model, type) { }
+        protected 냤냿(ScalperGeneralSettings generalSettings, MDDataModel model, ScalperDataItemType type) : base(generalSettings, model, type) { }
 
-        protected override string GetText(MDDataItem item) => FormatSize(item.Size);
-    }
+        protected ScalperDataItemType 낒냁낲 => itemType;
 
-    /// <summary>Price column: each level's price in the symbol's format.</summary>
-    internal class 냤넆 : MDValueColumn
-    {
-        public 냤넆(ScalperGeneralSettings generalSettings, MDDataModel model, ScalperDataItemType type) : base(generalSettings, model, type) { }
-
-        protected override StringAlignment ValueAlignment => StringAlignment.Center;
-
-        protected override string GetText(MDDataItem item) => dataModel.Symbol.FormatPrice(item.Price);
+        protected MDDataModel 낒냁낕 => dataModel;
     }
 
     /// <summary>Volume column: each level's value (price × size), shortened (K, M, B) when <see cref="낒낔냧"/> is set.</summary>
@@ -201,68 +198,6 @@ namespace 냤
                 ? theme?.SellColor ?? Color.FromArgb(170, 50, 50)
                 : theme?.BuyColor ?? Color.FromArgb(40, 140, 80);
             barBrush = new SolidBrush(Color.FromArgb(110, color));
-        }
-    }
-}
-
-namespace 냣
-{
-    using System;
-    using System.Drawing;
-    using TradingPlatform.PresentationLayer.Renderers.LadderView;
-    using TradingPlatform.PresentationLayer.Renderers.Scalper;
-    using MDDataModel = global::Platform.Renderers.LadderView.Model.MDDataModel;
-
-    /// <summary>
-    /// The strip at the data area's right edge: while the pointer is over the control and the rows are scrolled down
-    /// from the best prices (the model's window top is past level 0), it shows an "up" mark; a click on it scrolls the
-    /// rows back to the best prices (the model's reset) and redraws.
-    /// </summary>
-    internal class 냣냈 : ScalperRendererBase
-    {
-        private readonly Action redraw;
-        private readonly MDDataModel model;
-        private bool hover;
-        private Brush markBrush = new SolidBrush(Color.FromArgb(160, Color.Gray));
-
-        public 냣냈(Action redraw, MDDataModel model)
-        {
-            this.redraw = redraw;
-            this.model = model;
-        }
-
-        /// <summary>The pointer entered the control.</summary>
-        public void 낿(EventArgs e)
-        {
-            hover = true;
-            redraw?.Invoke();
-        }
-
-        public override bool ProcessMouseLeave(EventArgs e)
-        {
-            hover = false;
-            redraw?.Invoke();
-            return false;
-        }
-
-        public override void Draw(Graphics gr)
-        {
-            if (!Visible || !hover || model.LevelTop <= 0)
-                return;
-
-            var r = Rectangle;
-            var mark = new[] { new Point(r.X + 2, r.Y + 14), new Point(r.X + r.Width / 2, r.Y + 4), new Point(r.Right - 2, r.Y + 14) };
-            gr.FillPolygon(markBrush, mark);
-        }
-
-        public override bool ProcessMouseDown(ScalperMouseNativeEventArgs e)
-        {
-            if (!hover || model.LevelTop <= 0 || !Rectangle.Contains(e.Location))
-                return false;
-
-            model.ResetScale();
-            redraw?.Invoke();
-            return true;
         }
     }
 }

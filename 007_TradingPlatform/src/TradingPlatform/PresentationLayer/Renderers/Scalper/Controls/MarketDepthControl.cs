@@ -52,7 +52,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Ask side column.
     /// </summary>
-    private 냤냉 askSizeColumn;
+    private ScalperColumns.ScalperSizeColumn askSizeColumn;
     /// <summary>
     /// Ask side column.
     /// </summary>
@@ -64,7 +64,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Ask side column.
     /// </summary>
-    private 냤넆 askPriceColumn;
+    private ScalperColumns.ScalperPriceColumn askPriceColumn;
     /// <summary>
     /// Ask side column.
     /// </summary>
@@ -76,7 +76,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Bid side column.
     /// </summary>
-    private 냤냉 bidSizeColumn;
+    private ScalperColumns.ScalperSizeColumn bidSizeColumn;
     /// <summary>
     /// Bid side column.
     /// </summary>
@@ -88,7 +88,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Bid side column.
     /// </summary>
-    private 냤넆 bidPriceColumn;
+    private ScalperColumns.ScalperPriceColumn bidPriceColumn;
     /// <summary>
     /// Bid side column.
     /// </summary>
@@ -112,7 +112,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Renderer placed at the right edge of the data area.
     /// </summary>
-    private 냣냈 sideRenderer;
+    private LadderScrollBarRenderer sideRenderer;
     /// <summary>
     /// The data model for the market depth data.
     /// </summary>
@@ -240,11 +240,11 @@ public class MarketDepthControl : ScalperControlBase
                     FormatFlags = StringFormatFlags.NoWrap
                 }
             },
-            bidSizeColumn = new 냤냉(GeneralSettings, mdDataModel, ScalperDataItemType.Bid)
+            bidSizeColumn = new ScalperColumns.ScalperSizeColumn(GeneralSettings, mdDataModel, ScalperDataItemType.Bid)
             {
                 Name = g.qf.냘낷()
             },
-            bidPriceColumn = new 냤넆(GeneralSettings, mdDataModel, ScalperDataItemType.Bid)
+            bidPriceColumn = new ScalperColumns.ScalperPriceColumn(GeneralSettings, mdDataModel, ScalperDataItemType.Bid)
             {
                 Name = g.qf.냘냂()
             },
@@ -262,11 +262,11 @@ public class MarketDepthControl : ScalperControlBase
             {
                 Name = g.qf.냘냭()
             },
-            askPriceColumn = new 냤넆(GeneralSettings, mdDataModel, ScalperDataItemType.Ask)
+            askPriceColumn = new ScalperColumns.ScalperPriceColumn(GeneralSettings, mdDataModel, ScalperDataItemType.Ask)
             {
                 Name = g.qf.냘너()
             },
-            askSizeColumn = new 냤냉(GeneralSettings, mdDataModel, ScalperDataItemType.Ask)
+            askSizeColumn = new ScalperColumns.ScalperSizeColumn(GeneralSettings, mdDataModel, ScalperDataItemType.Ask)
             {
                 Name = g.qf.냘난()
             },
@@ -326,7 +326,7 @@ public class MarketDepthControl : ScalperControlBase
         // 1 / (visible non-divider columns).
         UpdateColumnSizes();
 
-        Renderers.Add(sideRenderer = new 냣냈(RedrawBuffer, mdDataModel));
+        Renderers.Add(sideRenderer = new LadderScrollBarRenderer(RedrawBuffer, mdDataModel));
     }
 
     /// <inheritdoc />
@@ -615,7 +615,7 @@ public class MarketDepthControl : ScalperControlBase
     protected override void ProcessMouseEnter(EventArgs e)
     {
         base.ProcessMouseEnter(e);
-        sideRenderer.낿(e);
+        sideRenderer.ShowScroll(e);
     }
 
     /// <summary>
