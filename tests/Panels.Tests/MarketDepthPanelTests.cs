@@ -152,6 +152,23 @@ public class MarketDepthPanelTests
         panel.Dispose();
     });
 
+    // By default the rows are coloured by rows (src/_'s PriceLevelMDColoringModeCumulative): from the best price each
+    // row takes the next of the side's five tiers, one row each, and the rows past the last keep the last tier.
+    [Fact]
+    public void The_rows_are_coloured_by_tiers_of_rows_from_the_best_price() => ChartPanelClassTests.Branded(() =>
+    {
+        var (vendor, symbol) = Market("MDP5");
+        vendor.SendQuote("MDP5", 99.5, 100);
+        vendor.SendBook("MDP5", [(99.5, 3)], Enumerable.Range(0, 7).Select(i => (100 + i * 0.5, 1.0)).ToArray());
+        var (panel, _, model) = Open(symbol);
+        for (int i = 0; i < 100 && model.AskItems.Count < 7; i++)
+            Thread.Sleep(50);
+
+        Color[] tiers = [Color.FromArgb(101, 41, 0), Color.FromArgb(87, 35, 0), Color.FromArgb(70, 28, 0), Color.FromArgb(50, 20, 0), Color.FromArgb(32, 13, 0)];
+        Assert.Equal([.. tiers, tiers[4], tiers[4]], model.AskItems.Select(r => r.BackColor));
+        panel.Dispose();
+    });
+
     // The header's column menu shows a hidden column (the bid prices); the visible columns (but the 2 px divider) share
     // the width again, a fifth each.
     [Fact]

@@ -1,7 +1,8 @@
-// The market-depth ladder's row colourings (absent from the repository; written from MDDataModel, their one caller).
-// Each returns a (font, back) pair for a row of a side: 냣냳 is their base (sell/buy colour pairs, their settings, the
-// theme's colours), 넎냒 colours by rows, 넎넇 by cumulative size, 냣넋 by price, 넎넊 relative to the side's sizes,
-// 넎냃 in steps to the side's largest size. 너낙 is one size-threshold colour level.
+// The market-depth ladder's row colourings (written from MDDataModel, their one caller). Each returns a (font, back) pair
+// for a row of a side: 냣냳 is their base (sell/buy colour pairs, their settings, the theme's colours), 넎넊 colours
+// relative to the side's sizes, 넎냃 in steps to the side's largest size. 너낙 is one size-threshold colour level. The
+// colourings by rows, by cumulative size and by price are src/_'s PriceLevelMDColoringModeCumulative, ...Gradient and
+// ...GradientPoints (h/ladder; their tier bases in Missing/MarketDepth/RowColoringTiers.cs).
 namespace 너
 {
     using System.Drawing;
@@ -86,45 +87,6 @@ namespace 냣
         protected static double ReadDouble(SettingsHolder settings, string name, double current)
             => settings.TryGetValue(name, out var item) && item.Value is double d ? d : current;
     }
-
-    /// <summary>By price: rows alternate shade each time the price crosses a multiple of the price step.</summary>
-    internal class 냣넋 : 냣냳
-    {
-        private readonly Dictionary<(MDOrderSide, int), bool> shaded = new();
-        internal double PriceStep = 1;
-
-        protected override string Name => "ByPrice";
-
-        internal override void 낿(Level2Item[] asks, Level2Item[] bids, int top)
-        {
-            shaded.Clear();
-            Mark(MDOrderSide.Offer, asks);
-            Mark(MDOrderSide.Bid, bids);
-        }
-
-        private void Mark(MDOrderSide side, Level2Item[] items)
-        {
-            for (int i = 0; i < items.Length; i++)
-                shaded[(side, i)] = PriceStep > 0 && ((long)Math.Floor(items[i].Price / PriceStep + 1e-9)) % 2 != 0;
-        }
-
-        internal (Color, Color) 낿(MDOrderSide side, int index)
-        {
-            var (font, back) = Side(side);
-            return shaded.TryGetValue((side, index), out var s) && s ? (font, Shade(back)) : (font, back);
-        }
-
-        protected override IEnumerable<SettingItem> GetOwnSettings(SettingItemRelationVisibility relation)
-        {
-            yield return new SettingItemDouble(Name + "Step", PriceStep) { Text = loc._(Name + "Step"), Minimum = 0.00000001, Increment = 0.00000001, DecimalPlaces = 8, SortIndex = 5, Relation = relation };
-        }
-
-        internal override void 낿(SettingsHolder settings)
-        {
-            base.낿(settings);
-            PriceStep = ReadDouble(settings, Name + "Step", PriceStep);
-        }
-    }
 }
 
 namespace 넎
@@ -135,67 +97,6 @@ namespace 넎
     using Platform.Renderers.LadderView.Model;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Plugins;
-
-    /// <summary>By rows: each side's rows alternate between its colour and a shade of it, counted from the window top.</summary>
-    internal class 넎냒 : 냣.냣냳
-    {
-        private int askRow, bidRow;
-
-        protected override string Name => "ByRows";
-
-        internal override void 낿(Level2Item[] asks, Level2Item[] bids, int top) => askRow = bidRow = 0;
-
-        internal (Color, Color) 낿(MDOrderSide side)
-        {
-            var row = side == MDOrderSide.Offer ? askRow++ : bidRow++;
-            var (font, back) = Side(side);
-            return (font, row % 2 == 0 ? back : Shade(back));
-        }
-    }
-
-    /// <summary>By cumulative size: the shade changes each time the side's cumulative size passes another step.</summary>
-    internal class 넎넇 : 냣.냣냳
-    {
-        private readonly Dictionary<(MDOrderSide, int), bool> shaded = new();
-        internal double SizeStep = 100;
-
-        protected override string Name => "ByCumulativeSize";
-
-        internal override void 낿(Level2Item[] asks, Level2Item[] bids, int top)
-        {
-            shaded.Clear();
-            Mark(MDOrderSide.Offer, asks);
-            Mark(MDOrderSide.Bid, bids);
-        }
-
-        private void Mark(MDOrderSide side, Level2Item[] items)
-        {
-            double cumulative = 0;
-            for (int i = 0; i < items.Length; i++)
-            {
-                // The tier is that of the cumulative size before the row: a row that completes a step keeps its tier.
-                shaded[(side, i)] = SizeStep > 0 && ((long)Math.Floor(cumulative / SizeStep)) % 2 != 0;
-                cumulative += items[i].Size;
-            }
-        }
-
-        internal (Color, Color) 낿(MDOrderSide side, int index)
-        {
-            var (font, back) = Side(side);
-            return shaded.TryGetValue((side, index), out var s) && s ? (font, Shade(back)) : (font, back);
-        }
-
-        protected override IEnumerable<SettingItem> GetOwnSettings(SettingItemRelationVisibility relation)
-        {
-            yield return new SettingItemDouble(Name + "Step", SizeStep) { Text = loc._(Name + "Step"), Minimum = 0.00000001, Increment = 1, DecimalPlaces = 8, SortIndex = 5, Relation = relation };
-        }
-
-        internal override void 낿(SettingsHolder settings)
-        {
-            base.낿(settings);
-            SizeStep = ReadDouble(settings, Name + "Step", SizeStep);
-        }
-    }
 
     /// <summary>Relative to size: the side's colour fades with the row's size between the side's smallest and largest.</summary>
     internal class 넎넊 : 냣.냣냳

@@ -69,9 +69,9 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
 
     #region Coloring
 
-    private readonly 넎.넎냒 defaultColoring = new 넎.넎냒();
-    private readonly 넎.넎넇 cumulativeSizeColoring = new 넎.넎넇();
-    private readonly 냣.냣넋 priceColoring = new 냣.냣넋();
+    private readonly 넎.PriceLevelMDColoringModeCumulative defaultColoring = new 넎.PriceLevelMDColoringModeCumulative();
+    private readonly 넎.PriceLevelMDColoringModeGradient cumulativeSizeColoring = new 넎.PriceLevelMDColoringModeGradient();
+    private readonly 냣.PriceLevelMDColoringModeGradientPoints priceColoring = new 냣.PriceLevelMDColoringModeGradientPoints();
     private readonly 넎.넎넊 relativeToSizeColoring = new 넎.넎넊();
     private readonly 넎.넎냃 stepToMaxSizeColoring = new 넎.넎냃();
 
@@ -199,13 +199,13 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
         switch (coloringMethod)
         {
             case MDRowColoringMethodEnum.ByRows:
-                defaultColoring.낿(asks, bids, top);
+                defaultColoring.Prepare(asks, bids, top);
                 break;
             case MDRowColoringMethodEnum.ByCumulativeSize:
-                cumulativeSizeColoring.낿(asks, bids, top);
+                cumulativeSizeColoring.Prepare(asks, bids, top);
                 break;
             case MDRowColoringMethodEnum.ByPrice:
-                priceColoring.낿(asks, bids, top);
+                priceColoring.Prepare(asks, bids, top);
                 break;
         }
 
@@ -236,15 +236,15 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                 {
                     case MDRowColoringMethodEnum.ByRows:
                         (rowFontColor, rowColor) = defaultColoring.
-                            낿(MDOrderSide.Offer);
+                            GetColors(MDOrderSide.Offer);
                         break;
                     case MDRowColoringMethodEnum.ByCumulativeSize:
                         (rowFontColor, rowColor) = cumulativeSizeColoring
-                            .낿(MDOrderSide.Offer, index);
+                            .GetColors(MDOrderSide.Offer, index);
                         break;
                     case MDRowColoringMethodEnum.ByPrice:
                         (rowFontColor, rowColor) = priceColoring
-                            .낿(MDOrderSide.Offer, index);
+                            .GetColors(MDOrderSide.Offer, index);
                         break;
                     case MDRowColoringMethodEnum.RelativeToSize:
                         (rowFontColor, rowColor) = relativeToSizeColoring
@@ -310,15 +310,15 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                 {
                     case MDRowColoringMethodEnum.ByRows:
                         (rowFontColor, rowColor) = defaultColoring
-                            .낿(MDOrderSide.Bid);
+                            .GetColors(MDOrderSide.Bid);
                         break;
                     case MDRowColoringMethodEnum.ByCumulativeSize:
                         (rowFontColor, rowColor) = cumulativeSizeColoring
-                            .낿(MDOrderSide.Bid, index);
+                            .GetColors(MDOrderSide.Bid, index);
                         break;
                     case MDRowColoringMethodEnum.ByPrice:
                         (rowFontColor, rowColor) = priceColoring
-                            .낿(MDOrderSide.Bid, index);
+                            .GetColors(MDOrderSide.Bid, index);
                         break;
                     case MDRowColoringMethodEnum.RelativeToSize:
                         (rowFontColor, rowColor) = relativeToSizeColoring
@@ -577,9 +577,9 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
 
             }
             
-            ((냣.냣냳)this.defaultColoring).낿(settings);
-            this.cumulativeSizeColoring.낿(settings);
-            this.priceColoring.낿(settings);
+            this.defaultColoring.ApplySettings(settings);
+            this.cumulativeSizeColoring.ApplySettings(settings);
+            this.priceColoring.ApplySettings(settings);
             this.relativeToSizeColoring.낿(settings);
             this.stepToMaxSizeColoring.낿(settings);
             
@@ -636,7 +636,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
             items.FirstOrDefault(item => (int)item.Value == 
                                       (int)MDRowColoringMethodEnum.ByRows));
         
-        return ((냣.냣냳)defaultColoring).낿(relation);
+        return defaultColoring.GetSettings(relation);
     }
     
     private IList<SettingItem> GetCumulativeSizeColoringSettings(List<SelectItem> items)
@@ -646,7 +646,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
             items.FirstOrDefault(item => (int)item.Value == 
                                   (int)MDRowColoringMethodEnum.ByCumulativeSize));
         
-        return cumulativeSizeColoring.낿(relation);
+        return cumulativeSizeColoring.GetSettings(relation);
     }
     
     private IList<SettingItem> GetPriceColoringSettings(List<SelectItem> items)
@@ -656,7 +656,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
             items.FirstOrDefault(item => (int)item.Value == 
                                   (int)MDRowColoringMethodEnum.ByPrice));
         
-        return priceColoring.낿(relation);
+        return priceColoring.GetSettings(relation);
     }
     
     private IList<SettingItem> GetRelativeToSizeColoringSettings(List<SelectItem> items)
