@@ -33,4 +33,5 @@ public enum SettingItemValueChangingBehavior
     ByEndEditWithCaptionChanging = OnLostFocus, // the DOM ladder model (h/scalper): applied when editing ends
     RefreshInterface = 500, // 046's screener (h/screener): the auto-scan switch, whose change redraws the settings it shows or hides
     InvokeAnyway = Immediately, // the VWAP drawing's range pickers (h/vwap): applied as soon as picked
+    Default = WithConfirmation, // the ladder's VWAP criteria (h/ladder): the enum's default, applied when the user confirms
 }

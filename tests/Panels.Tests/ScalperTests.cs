@@ -108,4 +108,29 @@ public class ScalperTests
         Assert.Equal((ScalperDataItemType.Bid, 7d, 10d), (rows[99].Type, rows[99].Size, rows[99].CumulativeSize));
         Assert.Equal(100, model.CurrentAsk);
     }
+
+    // The DOM ladder's VWAP (Plugins/Scalper's ScalperVwapIndicator on PluginHelpers' VWAP manager): switched on in the
+    // model's settings, it loads the symbol's VWAP history on the model's timer (after its 500 ms pause) and the model's
+    // VWAP is the last VWAP item rounded to the tick (the default period, one minute, takes the last bar).
+    [Fact]
+    public void Dom_model_takes_its_vwap_from_the_symbols_vwap_history()
+    {
+        var symbol = VwapTestVendor.Symbol("VWL1");
+        var model = new DOMDataModelBase(new NoTradeObjects()) { Symbol = symbol, Height = 400 };
+        var group = model.Settings.OfType<SettingItemGroup>().Single(g => ((IList<SettingItem>)g.Value).Any(i => i.Name == "{Strings.ScalperShowVWAP}"));
+        var show = ((IList<SettingItem>)group.Value).Single(i => i.Name == "{Strings.ScalperShowVWAP}");
+        show.Value = true;
+        model.Settings = [new SettingItemGroup(group.Name, [show])];
+
+        for (int i = 0; i < 200 && !(model.VwapValue > 0); i++)
+        {
+            model.TimerTick();
+            Thread.Sleep(50);
+        }
+
+        var bars = VwapTestVendor.Bars();
+        var expected = new[] { bars.TakeLast(1), bars.TakeLast(2) }.Select(b => symbol.RoundPriceToTickSize(VwapTestVendor.Vwap(b)[^1].Value, symbol.TickSize));
+        Assert.Contains(model.VwapValue, expected);
+        model.Dispose();
+    }
 }

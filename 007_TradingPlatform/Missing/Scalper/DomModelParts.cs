@@ -236,42 +236,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
         public void Dispose() => Symbol = null;
     }
-
-    /// <summary>The volume-weighted average price of the symbol's trades since it was set.</summary>
-    internal class VWapIndicatorDataReader : SymbolCacheBase
-    {
-        private readonly DOMDataModelBase model;
-        private double volume, turnover;
-
-        public VWapIndicatorDataReader(DOMDataModelBase model) => this.model = model;
-
-        public void CreateIndicators() { }
-
-        /// <summary>Called on the model's timer (the VWAP follows each trade as it comes).</summary>
-        public void Update() { }
-
-        public bool IsLoading => false;
-
-        /// <summary>The VWAP rounded to the symbol's tick (NaN before the first trade).</summary>
-        public double CurrentVwap => volume > 0 && CurrentSymbol != null ? CurrentSymbol.RoundPriceToTickSize(turnover / volume) : double.NaN;
-
-        protected override void OnLast(Symbol symbol, Last last)
-        {
-            if (double.IsNaN(last.Price) || double.IsNaN(last.Size) || last.Size <= 0)
-                return;
-            lock (this)
-            {
-                volume += last.Size;
-                turnover += last.Price * last.Size;
-            }
-        }
-
-        protected override void Clear()
-        {
-            lock (this)
-                volume = turnover = 0;
-        }
-    }
 }
 
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model

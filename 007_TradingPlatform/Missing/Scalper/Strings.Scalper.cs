@@ -4,6 +4,13 @@ namespace TradingPlatform.PresentationLayer.Plugins
     internal static partial class Strings
     {
         public const string DisplayColumns = "{Strings.DisplayColumns}";
+        public const string ScalperShowVWAP = "{Strings.ScalperShowVWAP}";
+        public const string Status = "{Strings.Status}";
+        public const string Aggregation = "{Strings.Aggregation}";
+        public const string ChartVwapDimension = "{Strings.ChartVwapDimension}";
+        public const string VWAPCriteria = "{Strings.VWAPCriteria}";
+        public const string VWAPAppearence = "{Strings.VWAPAppearence}";
+        public const string VwapChartSettings = "{Strings.VwapChartSettings}";
         public const string GeneralSettingsName = "{Strings.GeneralSettingsName}";
         public const string GeneralTab = "{Strings.GeneralTab}";
         public const string ModelSixtyFourName = "{Strings.ModelSixtyFourName}";

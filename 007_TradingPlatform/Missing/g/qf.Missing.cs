@@ -689,7 +689,7 @@ namespace g
     public static string 냎냇() => "{냎냇}";
     public static string 냎냈() => "{냎냈}";
     public static string 냎냉() => "{냎냉}";
-    public static string 냎냌() => "{냎냌}";
+    public static string 냎냌() => "{{냎냌}}"; // a format string (the delta calculation's "Default" caption): escaped, so it formats to its marker (h/ladder)
     public static string 냎냍() => "{냎냍}";
     public static string 냎냎() => "{냎냎}";
     public static string 냎냐() => "{냎냐}";

@@ -932,7 +932,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
 		private readonly SessionHighLowReaderBySession sessionHighLowReader;
 
-		private VWapIndicatorDataReader vwapIndicatorDataReader;
+		private Plugins.Scalper.ScalperVwapIndicator vwapIndicatorDataReader;
 
 		private Dictionary<int, double> indexToPriceDictionary;
 
@@ -974,8 +974,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
 			this.PositionInQueueDisplayingType = PositionInQueueDisplayingType.Column;
 
-			this.vwapIndicatorDataReader = new VWapIndicatorDataReader(this);
-			this.vwapIndicatorDataReader.CreateIndicators();
+			this.vwapIndicatorDataReader = new Plugins.Scalper.ScalperVwapIndicator(this);
+			this.vwapIndicatorDataReader.InitSettings();
 		}
 
 		#region Override methods
@@ -2457,7 +2457,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
 			//обновляем хай и лоу фона по сессии
 			this.sessionHighLowReader?.UpdateCurrentSessionHighLow();
-			this.vwapIndicatorDataReader?.Update();
+			this.vwapIndicatorDataReader?.OnCycle();
 			this.RecentCumulativeLevelsCache?.UpdateCache();
 			this.LiquidityChangesCache?.UpdateCache();
 		}
