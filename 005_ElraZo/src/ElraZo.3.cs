@@ -6,7 +6,6 @@ namespace ElraZo;
 
 public sealed partial class ElraZo : Vendor
 {
-#if ELRAZO_ORDER_HISTORY_MODEL // 005: built on another generation's order history model; see the csproj
     /// <summary>
     /// Collects filled orders for every known account into one list. All orders are fetched per
     /// account and filtered here, with one request per account. Cancellation is checked before each
@@ -26,31 +25,15 @@ public sealed partial class ElraZo : Vendor
                 lst.AddRange(result
                     .Orders
                     .Order
-                    .Select(z => z.Get(accountId))
-                    .Where(f => f.Status == OrderStatusType.Filled)
-                    .Where(d => parameters.Start <= d.DateOutside && d.DateOutside <= parameters.End)
-                    .Select(s => new MessageOrderHistory
-                                    {
-                                        Account = s.Account, 
-                                        Side = s.Side, 
-                                        Symbol = s.Symbol, 
-                                        CommissionCurrency = s.CommissionCurrency, 
-                                        Quantity = s.Quantity, 
-                                        ExecutedQuantity = s.ExecutedQuantity, 
-                                        ExecutedPrice = s.ExecutedPrice, 
-                                        Time = s.DateOutside, 
-                                        Status = s.Status,
-                                        LocalStatus = s.LocalStatus, 
-                                        Number = s.Number, 
-                                        Id = s.Id, 
-                                        Commission = s.Commission,
-                                    }));
+                    .Select(z => BrokerageOrderToTPOpenOrder(z, accountId))
+                    .Where(f => f?.Status == OrderStatus.Filled)
+                    .Where(d => parameters.From <= d.LastUpdateTime && d.LastUpdateTime <= parameters.To)
+                    .Select(s => new MessageOrderHistory(s)));
         }
 
         
         return lst;
     }
-#endif
 
     /// <summary>
     /// Describes the reports offered to the terminal. The three account reports are always listed.

@@ -209,6 +209,13 @@ public sealed class ElraZoTestServer : LocalServer
             return PlaceOrder(Account(account), query).Body;
     }
 
+    /// <summary>Cancels an open order of the account as the cancel route does.</summary>
+    public void CancelOrder(string account, int id)
+    {
+        lock (sync)
+            CancelOrder(Account(account), id.ToString());
+    }
+
     /// <summary>Whether the account holds a position in the symbol.</summary>
     public bool HasPosition(string account, string symbol)
     {

@@ -157,6 +157,20 @@ public sealed class ElraZoVendorTests
     }
 
     [Fact]
+    public void OrdersHistoryListsTheFilledOrdersNotTheCancelled()
+    {
+        // the order history job (it once stood under #if, filling another generation's order model)
+        var reply = fixture.Server.SubmitOrder(ElraZoFixture.AccountId, new() { ["class"] = "equity", ["symbol"] = "MSFT", ["side"] = "buy", ["quantity"] = "1", ["type"] = "limit", ["duration"] = "day", ["price"] = "300" });
+        var cancelled = (int)System.Text.Json.Nodes.JsonNode.Parse(reply)!["order"]!["id"]!;
+        fixture.Server.CancelOrder(ElraZoFixture.AccountId, cancelled);
+
+        var history = fixture.Connection.GetOrdersHistory(new OrdersHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddHours(1) });
+        Assert.Contains(history, h => h.Side == Side.Buy && h.FilledQuantity == 10 && h.Status == OrderStatus.Filled);
+        Assert.DoesNotContain(history, h => h.Id == cancelled.ToString());
+        Assert.Empty(fixture.Connection.GetOrdersHistory(new OrdersHistoryRequestParameters { From = DateTime.UtcNow.AddHours(1), To = DateTime.UtcNow.AddHours(2) }));
+    }
+
+    [Fact]
     public void LiveConnectionSendsTheSubscriptionOnTheMarketStream()
     {
         var live = fixture.CreateConnection(ElraZoFixture.Token, ElraZo.CONNECTION_REAL);
