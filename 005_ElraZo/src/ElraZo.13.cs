@@ -10,6 +10,7 @@
   using TradingPlatform.BusinessLayer;
   using TradingPlatform.BusinessLayer.Integration;
   using 낤;
+#if ELRAZO_OTHER_GENERATION_CLOSURES // 005: closures of another generation's methods that stand nowhere; see the csproj
   namespace ElraZo
   {
       public sealed partial class ElraZo : Vendor
@@ -494,6 +495,7 @@
           }
       }
   }
+#endif
   namespace ElraZo.WebSocketApi
   {
       /// <summary>
