@@ -1,6 +1,6 @@
 // The domain layer that src/MelviRio/ProtoApi/ProtoVendor.cs and src/MelviRio/MelviRioStatus.cs stand on and the part
 // does not hold, written from their callers over the part's wire client (WSSClient) and protobuf messages: the
-// trading client, contract cache, account/order/position models, order requests, ids, helpers and the vendor's texts.
+// trading client, account/order/position models, order requests, ids, helpers and the vendor's texts.
 using System.Collections.Concurrent;
 using TradingPlatform.BusinessLayer;
 
@@ -34,6 +34,9 @@ namespace MelviRio
         private readonly ConcurrentDictionary<Delegate, Delegate> wired = new();
 
         public ProtoClient(WSSClient client) => this.client = client;
+
+        /// <summary>The wire client (the contract cache asks it directly).</summary>
+        public WSSClient Client => this.client;
 
         public bool IsConnected => this.client.IsConnected;
         public TimeSpan PingTime => this.client.PingTime;
@@ -101,30 +104,6 @@ namespace MelviRio
         {
             var contract = this.client.GetContract(root, token, out _);
             return contract == null || string.IsNullOrEmpty(contract.FeedSymbol) ? null : new NordetiaSymbolInfo { Id = contract.FeedSymbol };
-        }
-    }
-
-    /// <summary>The contracts known by symbol id; asked once from the server, then kept.</summary>
-    internal class ContractData
-    {
-        private readonly ProtoClient client;
-        private readonly ConcurrentDictionary<string, ContractRespMsg> contracts = new();
-
-        public ContractData(ProtoClient client) => this.client = client;
-
-        public bool TryGetContractInfo(string symbolId, out ContractRespMsg contract)
-        {
-            contract = null;
-            if (string.IsNullOrEmpty(symbolId))
-                return false;
-            if (this.contracts.TryGetValue(symbolId, out contract))
-                return true;
-
-            contract = this.client.GetContract(symbolId, CancellationToken.None, out _);
-            if (contract == null || contract.ContractId == 0)
-                return false;
-            this.contracts[symbolId] = contract;
-            return true;
         }
     }
 

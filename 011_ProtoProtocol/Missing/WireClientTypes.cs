@@ -1,6 +1,9 @@
 global using 낗넋 = MelviRio.OrdersAndBracketsResponse;
 global using TradingPlatform.BusinessLayer.Utils;
 global using ProtoProtocol;
+// The contract cache src/DxFeedTpProvider/MarketData/Symbols.cs names its client DxFeedClient: the wire client (its
+// GetContract by symbol and by id, ConnectionName).
+global using DxFeedClient = MelviRio.WSSClient;
 // The wire client's own types that src/MelviRio/WSSClient.cs names and the part does not hold, written from their
 // callers: the connection config, the order/bracket reply, order parameters, the report delegates, the interface.
 using TradingPlatform.BusinessLayer;

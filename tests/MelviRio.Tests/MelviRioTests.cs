@@ -176,6 +176,30 @@ public class MelviRioTests : IDisposable
         }
     }
 
+    // Job: the vendor's contract cache (the part's Symbols) asks the server for a symbol's contract once and keeps it.
+    [Fact]
+    public void TradingVendor_ContractOfASymbolIsAskedOnceThenKept()
+    {
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var order = new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL), AccountId = "7001", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 4400, Quantity = 1
+            };
+            Assert.Equal(TradingOperationResultStatus.Success, connection.Vendor.PlaceOrder(order).Status);
+            server.Contracts.Clear();
+
+            Assert.Equal(TradingOperationResultStatus.Success, connection.Vendor.PlaceOrder(order).Status);
+            Assert.All(server.Orders.Values, o => Assert.Equal(55L, o.ContractId));
+            Assert.Equal(2, server.Orders.Count);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     private Connection ConnectTradingVendor()
     {
         server.Contracts.Add(new ContractRespMsg { FeedSymbol = BehindGuardMelviRio.SYMBOL, ContractId = 55, contractInfo = new ContractInfoMsg { TickSize = 0.25, TickValue = 12.5 } });

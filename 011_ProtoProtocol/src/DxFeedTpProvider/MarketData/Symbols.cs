@@ -30,7 +30,7 @@ class Symbols : IDisposable
 
          if (!string.IsNullOrEmpty(error))
          {
-            Core.Instance.Loggers.Log(error, loggingLevel: LoggingLevel.Error, source: m_client.ConnectionName);
+            Core.Instance.Loggers.Log(error, LoggingLevel.Error, m_client.ConnectionName);
          }
          else
          {
@@ -66,7 +66,7 @@ class Symbols : IDisposable
       }
       else
       {
-         Core.Instance.Loggers.Log(error, loggingLevel: LoggingLevel.Error, source: m_client.ConnectionName);
+         Core.Instance.Loggers.Log(error, LoggingLevel.Error, m_client.ConnectionName);
          return false;
       }
    }

@@ -20,7 +20,7 @@ internal class ProtoVendor : Vendor
 
     private readonly IDictionary<long, Account> _accounts;
 
-    private readonly ContractData _contractData;
+    private readonly DxFeedTpProvider.MarketData.Symbols _contractData;
 
     private bool _isReal;
 
@@ -32,7 +32,7 @@ internal class ProtoVendor : Vendor
     {
         _client = protoClient;
         _nordetiaClient = nordetiaClient;
-        _contractData = new ContractData(protoClient);
+        _contractData = new DxFeedTpProvider.MarketData.Symbols(protoClient.Client);
         _accounts = new ConcurrentDictionary<long, Account>();
     }
 
@@ -269,7 +269,7 @@ internal class ProtoVendor : Vendor
         var sign = parameters.Side == Side.Buy ? 1 : -1;
         var result = sign * (parameters.ClosePrice - parameters.OpenPrice) * parameters.Quantity;
 
-        if (_contractData.TryGetContractInfo(parameters.Symbol.Id, out var contractInfo))
+        if (_contractData.TryGetValueBySymbol(parameters.Symbol.Id, out var contractInfo))
         {
             // A zero tick value or tick size leaves the result as a raw price difference rather
             // than dividing by zero.
@@ -311,7 +311,7 @@ internal class ProtoVendor : Vendor
             return TradingOperationResult.CreateError(parameters.RequestId, Resources.SymbolNotFound);
         }
 
-        if (!_contractData.TryGetContractInfo(symbolId, out var contractInfo))
+        if (!_contractData.TryGetValueBySymbol(symbolId, out var contractInfo))
         {
             return TradingOperationResult.CreateError(parameters.RequestId, Resources.SymbolNotAvailableToTrade);
         }
@@ -384,7 +384,7 @@ internal class ProtoVendor : Vendor
             return TradingOperationResult.CreateError(parameters.RequestId, Resources.AccountUnknown);
         }
 
-        if (!_contractData.TryGetContractInfo(parameters.SymbolId, out var contractInfo))
+        if (!_contractData.TryGetValueBySymbol(parameters.SymbolId, out var contractInfo))
         {
             return TradingOperationResult.CreateError(parameters.RequestId, Resources.SymbolNotAvailableToTrade);
         }
@@ -526,7 +526,7 @@ internal class ProtoVendor : Vendor
             return TradingOperationResult.CreateError(parameters.RequestId, Resources.AccountUnknown);
         }
 
-        if (!_contractData.TryGetContractInfo(parameters.Position.Symbol.Id, out var contractInfo))
+        if (!_contractData.TryGetValueBySymbol(parameters.Position.Symbol.Id, out var contractInfo))
         {
             return TradingOperationResult.CreateError(parameters.RequestId, Resources.SymbolNotAvailableToTrade);
         }
@@ -1220,7 +1220,7 @@ internal class ProtoVendor : Vendor
                 PushMessage(MessageDealTicket.CreateRefuseDealTicket(Resources.BanOnRequest));
                 return;
             }
-            if (!_contractData.TryGetContractInfo(cancelAllRequestOnSymbolAndAccount.SymbolComplexIdentifier.SymbolId, out var contractInfo))
+            if (!_contractData.TryGetValueBySymbol(cancelAllRequestOnSymbolAndAccount.SymbolComplexIdentifier.SymbolId, out var contractInfo))
             {
                 PushMessage(MessageDealTicket.CreateRefuseDealTicket(Resources.SymbolWithSuchIdPassedIsNotAvaliableToTrade));
                 return;
