@@ -250,6 +250,10 @@ namespace 냯
 
 		private string SymbolId(string name) => client.SymbolProvider.TryGetSymbolFromName(name, out var symbol) ? symbol.Id : name;
 
+		/// <summary>Limit orders (GTC or IOC), with the Reduce Only checkbox.</summary>
+		public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+			=> new List<OrderType> { new HyperliquidVendor.Orders.PerpLimitOrder(TimeInForce.GTC, TimeInForce.IOC) };
+
 		public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
 			=> client.GetOpenOrders(token, out _).Select(ToMessage).ToList();
 
@@ -282,7 +286,8 @@ namespace 냯
 				return TradingOperationResult.CreateError(parameters.RequestId, "A limit price is required");
 
 			var tif = parameters.TimeInForce == TimeInForce.IOC ? "Ioc" : "Gtc";
-			var data = client.PlaceOrder(symbol.Index, parameters.Side == Side.Buy, parameters.Price, parameters.Quantity, tif, false, out var error);
+			parameters.AdditionalParameters.TryGetValue(HyperliquidVendor.API.WS.HyperliquidOrderExtensions.ReduceOnlyLabel, out bool reduceOnly);
+			var data = client.PlaceOrder(symbol.Index, parameters.Side == Side.Buy, parameters.Price, parameters.Quantity, tif, reduceOnly, out var error);
 			var status = data?["statuses"]?.FirstOrDefault();
 			if (status == null)
 				return TradingOperationResult.CreateError(parameters.RequestId, error ?? "No order status in the answer");

@@ -49,6 +49,7 @@ public class HyperliquidTestServer : LocalServer
     public string StreamUrl => WsUrl("/ws");
 
     public int OrderCount { get { lock (locker) return orders.Count; } }
+    public bool IsReduceOnly(long oid) { lock (locker) return (bool)orders[oid]["reduceOnly"]; }
 
     public void AddPerpetual(string name, int szDecimals, int maxLeverage, double mid) { lock (locker) perps.Add((name, szDecimals, maxLeverage, mid)); }
     public void AddToken(string name, int index, int szDecimals) { lock (locker) tokens.Add((name, index, szDecimals)); }

@@ -142,6 +142,42 @@ public sealed class HyperliquidVendorTests
     }
 
     [Fact]
+    public void TradingMode_OffersTheLimitOrderType_ItsReduceOnlyBoxReachesTheExchange()
+    {
+        // Job: the Trading connection's order type (Orders/Source.cs PerpLimitOrder) with its Reduce Only checkbox.
+        var connection = ConnectTrading();
+        try
+        {
+            var btc = connection.BusinessObjects.GetSymbol("BTC");
+            var limit = Assert.Single(connection.OrderTypes);
+            Assert.Equal(OrderType.Limit, limit.Id);
+            var request = new PlaceOrderRequestParameters
+            {
+                Symbol = btc, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Sell, OrderTypeId = limit.Id, Price = 95000, Quantity = 0.01, TimeInForce = TimeInForce.GTC
+            };
+            var settings = limit.GetOrderSettings(request, new FormatSettings());
+            var reduceOnly = (SettingItemBoolean)settings.Single(s => s.Name == "Reduce Only");
+            reduceOnly.Value = true;
+            request.AdditionalParameters = new List<SettingItem> { reduceOnly };
+
+            var placed = Core.Instance.PlaceOrder(request);
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            Assert.True(fixture.Server.IsReduceOnly(long.Parse(placed.OrderId)));
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = WaitForOrder(placed.OrderId, connection) }).Status);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    private static Order WaitForOrder(string id, Connection connection)
+    {
+        HyperliquidFixture.WaitFor(() => Core.Instance.GetOrderById(id, connection.Id) != null, "the order");
+        return Core.Instance.GetOrderById(id, connection.Id);
+    }
+
+    [Fact]
     public void TradingMode_PendingOrderAtConnect_FollowsTheExchangesStatusUpdates()
     {
         // Job: the wallet's open orders at connect, then its order status stream (a part fill, then the fill that ends it).

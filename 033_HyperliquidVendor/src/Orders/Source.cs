@@ -12,7 +12,7 @@ namespace HyperliquidVendor.Orders
     {
         public PerpLimitOrder(params TimeInForce[] allowedTimeInForce) : base(allowedTimeInForce) { }
 
-        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
         {
             var settings = base.GetOrderSettings(parameters, formatSettings);
             // The reduce-only item goes after the base settings, so the platform's own fields keep
@@ -30,7 +30,7 @@ namespace HyperliquidVendor.Orders
     {
         public PerpMarketOrder(params TimeInForce[] allowedTimeInForce) : base(allowedTimeInForce) { }
 
-        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
         {
             var settings = base.GetOrderSettings(parameters, formatSettings);
             settings.AddRange(HyperliquidOrderExtensions.CreateReduceOnlySetting());
@@ -45,7 +45,7 @@ namespace HyperliquidVendor.Orders
     {
         public PerpStopLimitOrder(params TimeInForce[] allowedTimeInForce) : base(allowedTimeInForce) { }
 
-        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
         {
             var settings = base.GetOrderSettings(parameters, formatSettings);
             settings.AddRange(HyperliquidOrderExtensions.CreateReduceOnlySetting());
@@ -60,7 +60,7 @@ namespace HyperliquidVendor.Orders
     {
         public PerpStopOrder(params TimeInForce[] allowedTimeInForce) : base(allowedTimeInForce) { }
 
-        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, TradingPlatform.BusinessLayer.Utils.FormatSettings formatSettings)
+        public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
         {
             var settings = base.GetOrderSettings(parameters, formatSettings);
             settings.AddRange(HyperliquidOrderExtensions.CreateReduceOnlySetting());
