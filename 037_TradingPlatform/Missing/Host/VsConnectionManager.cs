@@ -2,8 +2,8 @@ namespace TradingPlatform.PresentationLayer
 {
     /// <summary>
     /// The settings of the Visual Studio extension link (port, on/off) that SettingsManager saves and loads. The link
-    /// itself (Tests/Hooks/VSExtensionConnector) is out of the build: its transport library and protocol
-    /// (AlvoTo server streams, VisualStudioExtension.TransportProtocol) are absent, so no listener is started.
+    /// itself (Tests/Hooks/VSExtensionConnector) is out of the build: the extension's protocol
+    /// (VisualStudioExtension.TransportProtocol) and its debug handlers are absent, so no listener is started.
     /// </summary>
     internal sealed class VsConnectionManager : IDisposable
     {
