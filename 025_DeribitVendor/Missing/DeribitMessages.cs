@@ -1,6 +1,7 @@
 // The JSON-RPC envelope and the market-data models of the Deribit client, written from their callers
 // (DeribitWebSocketApi, 냎냃, DeribitMarketDataVendor). Field names are those of the exchange's public API; the envelope
-// keys the part reads through its hidden string table are read here through the same accessors.
+// keys the part reads through its hidden string table are read here through the same accessors. The error of a reply
+// is the part's JsonRpcError (alias DeribitError).
 using System.Runtime.Serialization;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
@@ -24,15 +25,6 @@ namespace DeribitVendor
 
         [JsonProperty("params", NullValueHandling = NullValueHandling.Ignore)]
         public Dictionary<string, object> Params { get; set; }
-    }
-
-    internal class DeribitError
-    {
-        [JsonProperty("code")]
-        public int Code { get; set; }
-
-        [JsonProperty("message")]
-        public string Message { get; set; }
     }
 
     /// <summary>A reply. Its error sits under the same key the socket reader looks for (a.j.냼).</summary>

@@ -1,76 +1,58 @@
-// The report generators DeribitTradingVendor.GenerateReport creates (deposits, withdrawals, funding), written from
-// that caller: each reads a date range; deposits and withdrawals page through private/get_deposits and
-// private/get_withdrawals (constants.cs) of every supported currency. The request of the funding history is not named
-// anywhere in the part, so that report is refused.
+// The report generators DeribitTradingVendor.GenerateReport creates are the part's own: deposits are its
+// DeribitTransactionLogWaiter (deposit records), withdrawals its API/WithdrawalsReport, both paging on its
+// ReportResponseWaiter (aliases in GlobalUsings.cs). Written here from their callers: WithdrawalsReport's base
+// PagedReportBase (the same pager under its newer names) and the funding report, whose request the part names nowhere,
+// so that report is refused. Resources is the part's absent resource table: each text is a marker of its name.
 using TradingPlatform.BusinessLayer;
-using TradingPlatform.VendorAPI.Deribit;
+
+namespace DeribitVendor.API
+{
+    internal abstract class PagedReportBase(DeribitApiClient client) : ReportResponseWaiter(client)
+    {
+        protected DeribitApiClient Api => _deribitConnector;
+
+        protected abstract Report CreateReport();
+
+        protected abstract IList<ReportRow> GetRows(CancellationToken cancellationToken, CurrencyKind currency, int offset, int count, DateTime time, DateTime time1, out ApiError error);
+
+        protected sealed override Report BuildReport() => CreateReport();
+
+        protected sealed override IList<ReportRow> GetPartReportRows(CancellationToken token, CurrencyKind currency, int count, int offset, DateTime startDate, DateTime endDate, out ApiError exception) =>
+            GetRows(token, currency, offset, count, startDate, endDate, out exception);
+    }
+}
 
 namespace DeribitVendor
 {
-    internal abstract class DeribitTransfersReport(DeribitClient client, string method) : IDeribitReport
+    internal sealed class DeribitFundingReport(DeribitClient client) : ReportResponseWaiter(client)
     {
-        private const int PageSize = DeribitConsts.MaxItemsCount;
+        protected override int SortedIndex => 0;
 
-        public Report Generate(CancellationToken token, DateTime from, DateTime to, out DeribitError error)
+        protected override Report BuildReport() => new();
+
+        protected override IList<ReportRow> GetPartReportRows(CancellationToken token, CurrencyKind currency, int count, int offset, DateTime startDate, DateTime endDate, out ApiError exception)
         {
-            error = null;
-            var report = new Report();
-            report.AddColumn(Messages.DateTime, ComparingType.DateTime);
-            report.AddColumn(nameof(DeribitTransfer.Currency), ComparingType.String);
-            report.AddColumn(Messages.Amount, ComparingType.Double);
-            report.AddColumn(Messages.Fee, ComparingType.Double);
-            report.AddColumn(Messages.State, ComparingType.String);
-            report.AddColumn(nameof(DeribitTransfer.TransactionId), ComparingType.String);
-            report.AddColumn(nameof(DeribitTransfer.Address), ComparingType.String);
-
-            var rows = new List<(DateTime Time, ReportRow Row)>();
-            foreach (var currency in DeribitConsts.SupportedCurrencies)
-            {
-                for (var offset = 0; ; offset += PageSize)
-                {
-                    var page = client.GetTransfers(method, token, currency, PageSize, offset, out error);
-                    if (error != null)
-                        return null;
-                    if (page == null)
-                        break;
-
-                    foreach (var item in page)
-                    {
-                        var time = DateTimeOffset.FromUnixTimeMilliseconds(item.CreatedTimestamp != 0 ? item.CreatedTimestamp : item.ReceivedTimestamp).UtcDateTime;
-                        if (time < from || time > to)
-                            continue;
-
-                        var row = new ReportRow();
-                        row.AddCell(time, new DateTimeFormattingDescription(time));
-                        row.AddCell(item.Currency);
-                        row.AddCell((double)item.Amount);
-                        row.AddCell((double)item.Fee, new AssetFormattingDescription(item.Currency, (double)item.Fee, true));
-                        row.AddCell(item.State);
-                        row.AddCell(item.TransactionId ?? string.Empty);
-                        row.AddCell(item.Address ?? string.Empty);
-                        rows.Add((time, row));
-                    }
-
-                    if (page.Length < PageSize)
-                        break;
-                }
-            }
-
-            report.Rows.AddRange(rows.OrderBy(r => r.Time).Select(r => r.Row));
-            return report;
+            exception = new ApiError { Message = Messages.ReportGenerationError };
+            return new List<ReportRow>();
         }
     }
+}
 
-    internal sealed class DeribitDepositsReport(DeribitClient client) : DeribitTransfersReport(client, JRpcMethods.api_private_deposits);
-
-    internal sealed class DeribitWithdrawalsReport(DeribitClient client) : DeribitTransfersReport(client, JRpcMethods.api_private_withdrawals);
-
-    internal sealed class DeribitFundingReport(DeribitClient client) : IDeribitReport
+namespace DeribitVendor.Properties
+{
+    internal static class Resources
     {
-        public Report Generate(CancellationToken token, DateTime from, DateTime to, out DeribitError error)
-        {
-            error = new DeribitError { Message = Messages.ReportGenerationError };
-            return null;
-        }
+        internal static string ADDRESS_COLUMN_NAME => "{ADDRESS_COLUMN_NAME}";
+        internal static string TRANSACTION_ID_COLUMN_NAME => "{TRANSACTION_ID_COLUMN_NAME}";
+        internal static string CURRENCY_COLUMN_NAME => "{CURRENCY_COLUMN_NAME}";
+        internal static string AMOUNT_COLUMN_NAME => "{AMOUNT_COLUMN_NAME}";
+        internal static string STATUS_COLUMN_NAME => "{STATUS_COLUMN_NAME}";
+        internal static string TIME_COLUMN_NAME => "{TIME_COLUMN_NAME}";
+        internal static string LAST_UPDATE_COLUMN_NAME => "{LAST_UPDATE_COLUMN_NAME}";
     }
+}
+
+// The deposits report's namespace of reply models; its deposit record is the part's API.Deposit (GlobalUsings.cs).
+namespace DeribitVendor.Responses.Private.Methods.UserTradingRelatedMethods
+{
 }

@@ -194,41 +194,4 @@ namespace DeribitVendor
 
         public bool HasTrades => this.Trades is { Length: > 0 };
     }
-
-    /// <summary>A deposit or a withdrawal of private/get_deposits and private/get_withdrawals.</summary>
-    internal class DeribitTransfer
-    {
-        [JsonProperty("address")]
-        public string Address { get; set; }
-
-        [JsonProperty("amount")]
-        public decimal Amount { get; set; }
-
-        [JsonProperty("currency")]
-        public string Currency { get; set; }
-
-        [JsonProperty("fee")]
-        public decimal Fee { get; set; }
-
-        [JsonProperty("state")]
-        public string State { get; set; }
-
-        [JsonProperty("transaction_id")]
-        public string TransactionId { get; set; }
-
-        [JsonProperty("created_timestamp")]
-        public long CreatedTimestamp { get; set; }
-
-        [JsonProperty("received_timestamp")]
-        public long ReceivedTimestamp { get; set; }
-
-        [JsonProperty("updated_timestamp")]
-        public long UpdatedTimestamp { get; set; }
-    }
-
-    /// <summary>A report the trading vendor generates for a date range.</summary>
-    internal interface IDeribitReport
-    {
-        Report Generate(CancellationToken token, DateTime from, DateTime to, out DeribitError error);
-    }
 }

@@ -46,14 +46,9 @@ namespace 냎
     {
     }
 
-    /// <summary>One page of a paged history reply.</summary>
-    internal class 냎냴<T>
+    /// <summary>One page of a paged history reply: the part's DataListResult.</summary>
+    internal class 냎냴<T> : DataListResult<T>
     {
-        [JsonProperty("data")]
-        public T[] Data { get; set; } = Array.Empty<T>();
-
-        [JsonProperty("count")]
-        public int Count { get; set; }
     }
 
     /// <summary>HMAC signing of the login: the secret is turned into hex key text once, then signs each login.</summary>
@@ -65,16 +60,10 @@ namespace 냎
     }
 
     // The replies of the trading requests of 냎냃 (냎냔 account summary, 냎냚 open order, 넁 position) are the trading
-    // models of DeribitTradingModels.cs, joined by aliases in GlobalUsings.cs. The three paged history replies:
-    internal class 냎낚
-    {
-    }
-
+    // models of DeribitTradingModels.cs, joined by aliases in GlobalUsings.cs. Its three paged history requests are, in
+    // the order the part lists them (constants.cs: deposits, transfers, withdrawals), 낿, 낒 and 낭: the deposit (냎낚) and
+    // withdrawal (냎낾) records are the part's (aliases); the transfer record, which no report reads:
     internal class 냎낲
-    {
-    }
-
-    internal class 냎낾
     {
     }
 

@@ -1,6 +1,6 @@
 // The order settings helpers the part's order types (OrderSettingsHelper) and its trading vendor (DeribitOrderSettings)
 // call: both are the part's IList_SettingItem.getSetting (constants.cs) under other names. StringTable is a hidden
-// string table of the order types: not in the repository, not guessed; each accessor returns a marker of its name.
+// string table of the order types and the withdrawals report: not in the repository, not guessed; each accessor returns a marker of its name.
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.VendorAPI.Deribit;
 
@@ -27,5 +27,25 @@ namespace DeribitVendor.API
         internal static string StopMarketName() => "{StopMarketName}";
 
         internal static string OrderTypeSection() => "{OrderTypeSection}";
+
+        internal static string CreatedColumn() => "{CreatedColumn}";
+
+        internal static string ConfirmedColumn() => "{ConfirmedColumn}";
+
+        internal static string IdColumn() => "{IdColumn}";
+
+        internal static string TransactionIdColumn() => "{TransactionIdColumn}";
+
+        internal static string CurrencyColumn() => "{CurrencyColumn}";
+
+        internal static string AmountColumn() => "{AmountColumn}";
+
+        internal static string FeeColumn() => "{FeeColumn}";
+
+        internal static string PriorityColumn() => "{PriorityColumn}";
+
+        internal static string StateColumn() => "{StateColumn}";
+
+        internal static string UpdatedColumn() => "{UpdatedColumn}";
     }
 }

@@ -1,7 +1,7 @@
 // The trading vendor (DeribitTradingVendor) names the signed client DeribitClient and calls its requests by readable
 // names; these join each name to the client's own request (src/_/__.nst.cs), in the order the part lists them
 // (constants.cs JRpcMethods: account summary, open orders, positions; subscribe, unsubscribe). The requests the signed
-// client lacks (user trades, book summary, deposits, withdrawals) are sent under the method names of constants.cs, with
+// client lacks (user trades, book summary) are sent under the method names of constants.cs, with
 // the client's own parameter keys.
 using DeribitVendor;
 using TradingPlatform.VendorAPI.Deribit;
@@ -66,20 +66,10 @@ namespace 냎
             return this.낿<IList<냎낕>>(request, token, out error)?.Result ?? new List<냎낕>();
         }
 
-        /// <summary>One page of deposits or withdrawals (by the method) of a currency.</summary>
-        internal DeribitTransfer[] GetTransfers(string method, CancellationToken token, 냎냻 currency, int count, int offset, out 냎냼 error)
-        {
-            var request = new 냎냧
-            {
-                Method = method,
-                Params = new Dictionary<string, object>
-                {
-                    [냎낣.냎넁] = currency.GetEnumMember(),
-                    [냎낣.냎났] = count,
-                    [냎낣.냎낒냬] = offset
-                }
-            };
-            return this.낿<냎냴<DeribitTransfer>>(request, token, out error)?.Result?.Data;
-        }
+        /// <summary>The deposits report's name for the client's page of deposits.</summary>
+        internal 냎낚[] GetTransferList(CancellationToken token, 냎냻 currency, int count, int offset, out 냎냼 error) => this.낿(token, currency, count, offset, out error);
+
+        /// <summary>The withdrawals report's name (offset before count) for the client's page of withdrawals.</summary>
+        internal 냎낾[] GetWithdrawals(CancellationToken token, 냎냻 currency, int offset, int count, out 냎냼 error) => this.낭(token, currency, count, offset, out error);
     }
 }

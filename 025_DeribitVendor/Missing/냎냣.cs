@@ -79,10 +79,6 @@ namespace 냎
                 case PublicDataSubKeys.endpoint_get_book_summary_by_instrument:
                     message.Response = data.ToObject<DeribitResult<IList<DeribitTicker>>>();
                     return;
-                case JRpcMethods.api_private_deposits:
-                case JRpcMethods.api_private_withdrawals:
-                    message.Response = data.ToObject<DeribitResult<냎냴<DeribitTransfer>>>();
-                    return;
             }
 
             if (message is DeribitResponseWaiter<DeribitResponse> waiter)

@@ -18,7 +18,7 @@ public sealed partial class DeribitExchange
     private const string AccountSummary = "{냎낣.냎낒낿}", OpenOrders = "{냎낣.냎낒낒}", Positions = "{냎낣.냎낒낭}", Buy = "{냎낣.냎냽}",
         Sell = "{냎낣.냎낝}", Edit = "{냎낣.냎낹}", Cancel = "{냎낣.냎낥}", CancelAll = "{냎낣.냎낼}", ClosePosition = "{냎낣.냎냥}",
         PrivateSubscribe = "{냎낣.냎냹}", PrivateUnsubscribe = "{냎낣.냎넉}", UserTrades = "private/get_user_trades_by_instrument_and_time",
-        BookSummary = "/public/get_book_summary_by_instrument", Deposits = "private/get_deposits", Withdrawals = "private/get_withdrawals";
+        BookSummary = "/public/get_book_summary_by_instrument", Deposits = "{냎낣.냎낒낰}", Withdrawals = "{냎낣.냎낒낣}";
     private const string PCurrency = "{냎낣.냎넁}", PInstrument = "{냎낣.냎냪}", PAmount = "{냎낣.냎낒납}", PType = "{냎낣.냎냋}",
         PLabel = "{냎낣.냎낒낷}", PTif = "{냎낣.냎낒냂}", PPostOnly = "{냎낣.냎낒낤}", PReduceOnly = "{냎낣.냎낒냭}", PTrigger = "{냎낣.냎낒너}",
         PPrice = "{냎낣.냎낒난}", PTriggerPrice = "{냎낣.냎낒냣}", POrderId = "{냎낣.냎낒넎}", PChannels = "{냎낣.냎냜}", PToken = "{냎낣.냎낒냀}",
@@ -79,7 +79,8 @@ public sealed partial class DeribitExchange
         transfers.Add((deposit ? Deposits : Withdrawals, currency, new JObject
         {
             ["currency"] = currency, ["amount"] = amount, ["state"] = state, ["transaction_id"] = transactionId, ["fee"] = deposit ? 0 : 0.0001m,
-            ["address"] = "addr-" + transactionId, ["created_timestamp"] = Ms(time), ["received_timestamp"] = Ms(time), ["updated_timestamp"] = Ms(time)
+            ["address"] = "addr-" + transactionId, ["created_timestamp"] = Ms(time), ["received_timestamp"] = Ms(time), ["updated_timestamp"] = Ms(time),
+            ["confirmed_timestamp"] = Ms(time), ["id"] = transfers.Count + 1, ["priority"] = "high"
         }));
 
     /// <summary>Sets an instrument's mark price: stops it reaches trigger, resting limits it crosses fill.</summary>

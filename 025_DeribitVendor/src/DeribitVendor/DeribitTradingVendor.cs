@@ -689,7 +689,7 @@ namespace DeribitVendor
                 // Any report type without a generator returns an empty report.
                 default: return new Report();
             }
-            var result = deribitReport.Generate(reportRequestParameters.CancellationToken, dateTimeFrom, dateTimeTo, out var error);
+            var result = deribitReport.Wait(reportRequestParameters.CancellationToken, dateTimeFrom, dateTimeTo, out var error);
             // On error the user gets a refuse ticket and an empty report, not a partial one.
             if(error != null)
             {

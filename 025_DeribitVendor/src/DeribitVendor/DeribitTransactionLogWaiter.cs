@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Threading;
 
-using DeribitVendor.Core.Enums;
 using DeribitVendor.Properties;
 using DeribitVendor.Responses.Private.Methods.UserTradingRelatedMethods;
 
@@ -48,6 +47,7 @@ namespace DeribitVendor
             // On an error or null page an empty list is returned, which also stops paging in the
             // base class.
             Transfer[] transactionLog = _deribitConnector.GetTransferList(token, currency, count, offset, out exception);
+            PageCount = transactionLog?.Length ?? 0;
             if (exception != null || transactionLog == null)
                 return rows;
 
@@ -56,8 +56,6 @@ namespace DeribitVendor
                 // Timestamps are Unix milliseconds converted to UTC, so startDate and endDate must
                 // also be UTC.
                 DateTime createTime = DateTimeOffset.FromUnixTimeMilliseconds(log.ReceivedTimestamp).UtcDateTime;
-                // Filtering here can leave a page with zero rows even while the server still has
-                // records, which ends paging early.
                 if (createTime < startDate || createTime > endDate)
                     continue;
 

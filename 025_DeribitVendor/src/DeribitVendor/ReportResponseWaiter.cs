@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 
-using DeribitVendor.Core.Enums;
 
 using TradingPlatform.BusinessLayer;
 
@@ -23,6 +22,9 @@ namespace DeribitVendor
         protected readonly DeribitConnector _deribitConnector;
         protected abstract int SortedIndex { get; }
 
+        /// <summary>Records in the page last fetched, before date filtering.</summary>
+        protected int PageCount;
+
         public ReportResponseWaiter(DeribitConnector deribitConnector)
         {
             _deribitConnector = deribitConnector;
@@ -33,8 +35,7 @@ namespace DeribitVendor
             DateTime startDate, DateTime endDate, out JsonRpcError exception);
 
         /// <summary>
-        /// Pages until a page yields no rows; the offset advances by rows kept after date
-        /// filtering, not by records fetched.
+        /// Pages until the exchange returns no records; the offset advances by the records asked for.
         /// </summary>
         protected virtual IList<ReportRow> GetReportRows(CancellationToken token, CurrencyType currency,
             DateTime startDate,
@@ -54,10 +55,9 @@ namespace DeribitVendor
                 if (exception != null)
                     break;
 
-                // A page where every record was filtered out counts as the end, even if more data
-                // exists.
-                responseContinues = responseRows.Count > 0;
-                currentOffset += responseRows.Count;
+                // An empty page from the exchange is the end.
+                responseContinues = PageCount > 0;
+                currentOffset += MaxRecordsPerRequestCount;
 
                 if (responseContinues)
                     rows.AddRange(responseRows);

@@ -52,6 +52,7 @@ namespace DeribitVendor.API
             // On an error or a null reply, an empty list is returned and the error goes back
             // through the out parameter.
             var data = Api.GetWithdrawals(cancellationToken, currency, offset, count, out error);
+            PageCount = data?.Length ?? 0;
             if (error != null || data == null)
                 return res;
 
