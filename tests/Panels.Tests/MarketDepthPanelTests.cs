@@ -12,7 +12,12 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Controls;
 
 namespace Panels.Tests;
 
+// Alone: the drawing test gathers every error the core logs, and other panels' tests log their own meanwhile.
+[CollectionDefinition(nameof(MarketDepthPanelTests), DisableParallelization = true)]
+public class MarketDepthPanelCollection { }
+
 // 046's market depth panel (Level 2) on 007's MarketDepthControl (h/mdcontrol, wave 4).
+[Collection(nameof(MarketDepthPanelTests))]
 public class MarketDepthPanelTests
 {
     /// <summary>The host with a selected theme whose colours are all set (the headless host's theme has none).</summary>

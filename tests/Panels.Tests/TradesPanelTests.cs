@@ -78,14 +78,15 @@ public class TradesPanelTests
 
         // the panel's first range is "Today": it loads each connected connection's history
         var panel = TablePanelHost.Open<TradesPanel.TradesPanel>("TradesPanel");
-        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.Any(r => ((Trade)r.item.DataObject).Id == id), 5000));
+        // Snapshots of the rows: the panel goes on adding the other connections' trades while the test reads.
+        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.ToArray().Any(r => ((Trade)r.item.DataObject).Id == id), 5000));
 
-        var row = Assert.Single(panel.Table.RowsArray, r => ((Trade)r.item.DataObject).Id == id).item;
+        var row = Assert.Single(panel.Table.RowsArray.ToArray(), r => ((Trade)r.item.DataObject).Id == id).item;
         Assert.Equal(TradesTestVendor.ACCOUNT_ID, ((Account)row.GetCellValue(0).value).Id);
         Assert.Equal(-2.0, row.GetCellValue(9).value);
         Assert.Equal(48.0, row.GetCellValue(13).value);
         Assert.Equal("48.00 USD", row.GetCellValue(13).formatted);
-        Assert.DoesNotContain(panel.Table.RowsArray, r => ((Trade)r.item.DataObject).Id == id + "-OLD");
+        Assert.DoesNotContain(panel.Table.RowsArray.ToArray(), r => ((Trade)r.item.DataObject).Id == id + "-OLD");
     }
 
     [Fact]
