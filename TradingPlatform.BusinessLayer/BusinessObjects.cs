@@ -50,7 +50,11 @@ public partial class BusinessObjects
             account.OnUpdated();
             return account;
         }
-        return this.accounts.GetOrAdd(message.AccountId, _ => message is Integration.MessageCryptoAccount crypto ? new CryptoAccount(crypto, this.connection) : new Account(message, this.connection));
+        account = message is Integration.MessageCryptoAccount crypto ? new CryptoAccount(crypto, this.connection) : new Account(message, this.connection);
+        if (!this.accounts.TryAdd(message.AccountId, account))
+            return this.accounts[message.AccountId];
+        Core.Instance.OnAccountAdded(account);
+        return account;
     }
 
     internal void Clear()

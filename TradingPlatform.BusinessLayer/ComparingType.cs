@@ -60,4 +60,6 @@ public enum ComparingType
     Discrete = Integer,
     // names 035's Welteno vendor uses
     CustomDateTime = DateTime,
+    // 067's account values: a floating number, told apart from Double there
+    Float = 108,
 }

@@ -52,6 +52,11 @@ public sealed partial class Core
     /// <summary>Accounts of every connected connection.</summary>
     public Account[] Accounts => this.Connections.Connected.SelectMany(c => c.BusinessObjects.Accounts).ToArray();
 
+    /// <summary>An account appeared on a connection.</summary>
+    public event Action<Account> AccountAdded;
+
+    internal void OnAccountAdded(Account account) => this.AccountAdded?.Invoke(account);
+
     /// <summary>
     /// Profit and loss of a position or a hypothetical trade: the vendor of the symbol's connection computes it where it
     /// can, else it is the price difference times quantity, tick cost and lot size, in the symbol's quoting currency.

@@ -7,4 +7,6 @@ public enum PriceModels
     BlackScholes,
     /// <summary>Volatility and Greeks as the connection supplies them.</summary>
     ConnectionBased,
+    /// <summary>Black-Scholes under the name 067's option providers use.</summary>
+    Bs = BlackScholes,
 }

@@ -2,6 +2,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.RTD;
 using TradingPlatform.RTD.Protocol;
+using 낿;
 
 namespace RTD.Tests;
 
@@ -32,7 +33,7 @@ public class RtdServerTests
         using var excel = new ExcelSide();
         string symbol = ExcelSide.AddSymbol(1.25, 1.5);
 
-        excel.Connect(7, "Quote", symbol, "Bid", ExcelSide.Market.Name);
+        excel.Connect(7, 낖.냶, symbol, 낖.냂, ExcelSide.Market.Name);
         Assert.Equal(1.25, Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(7)).Data);
 
         ExcelSide.Vendor.Push(new Quote(symbol, 1.3, 1, 1.55, 2, DateTime.UtcNow));
@@ -48,8 +49,8 @@ public class RtdServerTests
         table.Cells[(2, 4)] = ("EURUSD", "EURUSD", typeof(string));
         excel.DataProviders["table-1"] = table;
 
-        excel.Connect(1, "Table", "", "table-1", "2", "3");
-        excel.Connect(2, "Table", "", "table-1", "2", "4");
+        excel.Connect(1, 낖.냬, "", "table-1", "2", "3");
+        excel.Connect(2, 낖.냬, "", "table-1", "2", "4");
         Thread.Sleep(300);
         table.Tick();
         Assert.Equal(42.5, Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(1)).Data);
@@ -65,7 +66,7 @@ public class RtdServerTests
     {
         using var excel = new ExcelSide();
         string symbol = ExcelSide.AddSymbol(10, 11);
-        excel.Connect(3, "Quote", symbol, "AskLevelPrice", "", "1");
+        excel.Connect(3, 낖.냎, symbol, 낖.냭, "1", "");
         Assert.True(double.IsNaN(Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(3)).Data));
 
         var book = new DOMQuote(symbol, DateTime.UtcNow)
@@ -86,10 +87,10 @@ public class RtdServerTests
     public void UnknownSymbolOrTable_AnswersWithErrorText()
     {
         using var excel = new ExcelSide();
-        excel.Connect(4, "Quote", "NO-SUCH-SYMBOL", "Bid", ExcelSide.Market.Name);
+        excel.Connect(4, 낖.냶, "NO-SUCH-SYMBOL", 낖.냂, ExcelSide.Market.Name);
         Assert.Equal("{SymbolNotFoundPrefix}NO-SUCH-SYMBOL{SymbolNotFoundSuffix}", Assert.IsType<RtdMessageDataUpdate<string>>(excel.Next(4)).Data);
 
-        excel.Connect(5, "Table", "", "not-broadcast", "0", "0");
+        excel.Connect(5, 낖.냬, "", "not-broadcast", "0", "0");
         Assert.IsType<RtdMessageDataUpdate<string>>(excel.Next(5));
     }
 
@@ -98,7 +99,7 @@ public class RtdServerTests
     {
         using var excel = new ExcelSide();
         string symbol = ExcelSide.AddSymbol(2, 3);
-        excel.Connect(6, "Quote", symbol, "Ask", "");
+        excel.Connect(6, 낖.냶, symbol, 낖.냭, "");
         Assert.Equal(3, Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(6)).Data);
 
         excel.Send(new RtdMessageDataDisconnect { TopicId = 6 });
@@ -123,7 +124,7 @@ public class RtdServerTests
     {
         using var excel = new ExcelSide();
         string symbol = ExcelSide.AddSymbol(5, 6);
-        excel.Connect(8, "Quote", symbol, "BidSize", ExcelSide.Market.Name);
+        excel.Connect(8, 낖.냶, symbol, 낖.냣, ExcelSide.Market.Name);
         Assert.Equal(1, Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(8)).Data);
 
         ExcelSide.Market.Disconnect();
@@ -148,8 +149,8 @@ public class RtdServerTests
         ExcelSide.Vendor.Push(new Quote(option, 7.9656, 1, 8.1, 1, DateTime.UtcNow));
         ExcelSide.WaitFor(() => ExcelSide.Market.BusinessObjects.GetSymbol(option)?.Bid == 7.9656 && ExcelSide.Market.BusinessObjects.GetSymbol(underlier).Last == 100);
 
-        excel.Connect(9, "Quote", option, "IV", "");
-        excel.Connect(10, "Quote", option, "Delta", "");
+        excel.Connect(9, 낖.냶, option, 낖.낺, "");
+        excel.Connect(10, 낖.냶, option, 낖.냄, "");
         Assert.Equal(0.2, Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(9)).Data, 3);
         Assert.Equal(0.5398, Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(10)).Data, 3);
     }

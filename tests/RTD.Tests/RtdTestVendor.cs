@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace RTD.Tests;
 
-/// <summary>The tests' market-data vendor: symbols and quotes, last trades and books the tests push.</summary>
+/// <summary>The tests' market-data vendor: symbols and quotes, last trades, books and accounts the tests push, minute bars, symbol search.</summary>
 public class RtdTestVendor : Vendor
 {
     public const string VENDOR_NAME = "RTD test vendor";
@@ -27,5 +27,15 @@ public class RtdTestVendor : Vendor
         this.PushMessage(symbol);
     }
 
-    public void Push(MessageQuote quote) => this.PushMessage(quote);
+    public void Push(Message message) => this.PushMessage(message);
+
+    public readonly List<IHistoryItem> Bars = new();
+
+    public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters requestParameters) => this.Bars.ToList();
+
+    public override IList<MessageSymbolInfo> SearchSymbols(SearchSymbolsRequestParameters requestParameters)
+    {
+        lock (this.symbols)
+            return this.symbols.Where(s => s.Id.Contains(requestParameters.FilterName)).ToList<MessageSymbolInfo>();
+    }
 }

@@ -12,6 +12,7 @@ internal abstract class TopicBase : RtdTopic
     protected Action<RtdMessageDataBase> MessageCallback { get; private set; }
 
     protected TopicBase(int topicId, Action<RtdMessageDataBase> callback)
+        : base(topicId, callback)
     {
         this.TopicId = topicId;
         this.MessageCallback = callback;

@@ -12,17 +12,17 @@ namespace 낿
     /// <summary>
     /// Reports the bid price at one aggregated order-book depth, counted from zero.
     /// </summary>
-    internal sealed class BidLevelPriceProvider: 냦
+    internal sealed class BidLevelPriceProvider: TradingPlatform.RTD.Server.Level2DataTopic
     {
 
         public BidLevelPriceProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, int level, string connectionName)
             : base(topicId, sendMessage, symbolId, connectionName, level) { }
 
-        protected override double 낿()
+        protected override double GetValue()
         {
             // A depth past the end of the bid list yields NaN rather than throwing, so a shallow
             // book leaves the cell without a number.
-            return 냼낦.DepthOfMarket.GetDepthOfMarketAggregatedCollections(null).Bids.ElementAtOrDefault(냼냭)?.Price ?? double.NaN;
+            return symbol.DepthOfMarket.GetDepthOfMarketAggregatedCollections(null).Bids.ElementAtOrDefault(level)?.Price ?? double.NaN;
         }
 
     }

@@ -8,17 +8,17 @@ namespace 낿
     /// <summary>
     /// Reports the bid size at one aggregated order-book depth, counted from zero.
     /// </summary>
-    internal sealed class BidLevelSizeProvider: 냦
+    internal sealed class BidLevelSizeProvider: TradingPlatform.RTD.Server.Level2DataTopic
     {
 
         public BidLevelSizeProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, int level, string connectionName)
             : base(topicId, sendMessage, symbolId, connectionName, level) { }
 
-        protected override double 낿()
+        protected override double GetValue()
         {
             // Like the price provider, a missing level gives NaN instead of zero, so an empty
             // level is never shown as no size.
-            return 냼낦.DepthOfMarket.GetDepthOfMarketAggregatedCollections(null).Bids.ElementAtOrDefault(냼냭)?.Size ?? double.NaN;
+            return symbol.DepthOfMarket.GetDepthOfMarketAggregatedCollections(null).Bids.ElementAtOrDefault(level)?.Size ?? double.NaN;
         }
 
     }

@@ -5,18 +5,18 @@ namespace 낿
 {
 
 	/// <summary>
-	/// Reports the instrument's open interest through the 넃 base.
+	/// Reports the instrument's open interest through the last-trade base.
 	/// </summary>
-	internal sealed class OpenInterestProvider: 넃
+	internal sealed class OpenInterestProvider: TradingPlatform.RTD.Server.LastTradeDataTopic
 	{
 
 		public OpenInterestProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
 			: base(topicId, sendMessage, symbolId, connectionName) { }
 
-		protected override double 낿()
+		protected override double GetValue()
 		{
 			// The double return means an integral count is widened to a floating value.
-			return 냼낦.OpenInterest;
+			return symbol.OpenInterest;
 		}
 
 	}

@@ -7,16 +7,16 @@ namespace 낿
 	/// <summary>
 	/// Reports the instrument's open price as held on the symbol.
 	/// </summary>
-	internal sealed class OpenPriceProvider: 냾
+	internal sealed class OpenPriceProvider: TradingPlatform.RTD.Server.DayBarDataTopic
 	{
 
 		public OpenPriceProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
 			: base(topicId, sendMessage, symbolId, connectionName) { }
 
-		protected override double 낿()
+		protected override double GetValue()
 		{
 			// The value is read fresh on each call and not cached here.
-			return 냼낦.Open;
+			return symbol.Open;
 		}
 
 	}

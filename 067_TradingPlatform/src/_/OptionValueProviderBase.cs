@@ -13,15 +13,12 @@ namespace 낿
 	/// </summary>
 	internal abstract class OptionValueProviderBase: QuoteDrivenValueProvider
 	{
-		protected readonly PriceModel priceModel;
+		// Each provider builds its own Black-Scholes model at construction, so instances share
+		// no model state. Set before the base constructor starts the first value's task.
+		protected readonly PriceModel priceModel = PriceModel.CreateModel(PriceModels.Bs);
 
 		public OptionValueProviderBase(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
-			: base(topicId, sendMessage, symbolId, connectionName)
-		{
-			// Each provider builds its own Black-Scholes model at construction, so instances share
-			// no model state.
-			priceModel = PriceModel.CreateModel(PriceModels.Bs);
-		}
+			: base(topicId, sendMessage, symbolId, connectionName) { }
 
 	}
 }

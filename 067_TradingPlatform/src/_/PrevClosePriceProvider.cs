@@ -7,16 +7,16 @@ namespace 낿
 	/// <summary>
 	/// Reports the instrument's previous close price as held on the symbol.
 	/// </summary>
-	internal sealed class PrevClosePriceProvider: 냾
+	internal sealed class PrevClosePriceProvider: TradingPlatform.RTD.Server.DayBarDataTopic
 	{
 
 		public PrevClosePriceProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
 			: base(topicId, sendMessage, symbolId, connectionName) { }
 
-		protected override double 낿()
+		protected override double GetValue()
 		{
 			// The value is read fresh on each call and not cached here.
-			return 냼낦.PrevClose;
+			return symbol.PrevClose;
 		}
 
 	}

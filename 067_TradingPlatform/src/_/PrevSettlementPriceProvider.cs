@@ -7,16 +7,16 @@ namespace 낿
 	/// <summary>
 	/// Reports the instrument's previous settlement price as held on the symbol.
 	/// </summary>
-	internal sealed class PrevSettlementPriceProvider: 냾
+	internal sealed class PrevSettlementPriceProvider: TradingPlatform.RTD.Server.DayBarDataTopic
 	{
 
 		public PrevSettlementPriceProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
 			: base(topicId, sendMessage, symbolId, connectionName) { }
 
-		protected override double 낿()
+		protected override double GetValue()
 		{
 			// The value is read fresh on each call and not cached here.
-			return 냼낦.PrevSettlement;
+			return symbol.PrevSettlement;
 		}
 
 	}

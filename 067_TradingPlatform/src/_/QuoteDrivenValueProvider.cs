@@ -8,7 +8,7 @@ namespace 낿
 	/// <summary>
 	/// Base for values that change with quotes or daily bars; both events trigger the same refresh.
 	/// </summary>
-	internal abstract class QuoteDrivenValueProvider: 냏<double>
+	internal abstract class QuoteDrivenValueProvider: TradingPlatform.RTD.Server.SymbolDataTopic<double>
 	{
 
 		public QuoteDrivenValueProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
@@ -18,30 +18,30 @@ namespace 낿
 		/// Both handlers must be attached here and detached in the matching method, or a disposed
 		/// provider keeps receiving events.
 		/// </summary>
-		protected override void 낒()
+		protected override void Subscribe()
 		{
-			냼낦.NewQuote += OnNewQuote;
-			냼낦.NewDayBar += OnNewDayBar;
+			symbol.NewQuote += OnNewQuote;
+			symbol.NewDayBar += OnNewDayBar;
 		}
 
 		/// <summary>
 		/// Removes exactly the handlers added above, so the two lists must stay in step.
 		/// </summary>
-		protected override void 낭()
+		protected override void Unsubscribe()
 		{
-			냼낦.NewQuote -= OnNewQuote;
-			냼낦.NewDayBar -= OnNewDayBar;
+			symbol.NewQuote -= OnNewQuote;
+			symbol.NewDayBar -= OnNewDayBar;
 		}
 
 		private void OnNewQuote(Symbol symbol, Quote quote)
 		{
 			// The quote content is ignored; the derived class re-reads its value from the symbol.
-			넌();
+			SendUpdate();
 		}
 
 		private void OnNewDayBar(Symbol symbol, DayBar dayBar)
 		{
-			넌();
+			SendUpdate();
 		}
 
 	}

@@ -13,9 +13,9 @@ namespace 낿
 		public SpreadPercentageProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
 			: base(topicId, sendMessage, symbolId, connectionName) { }
 
-		protected override double 낿()
+		protected override double GetValue()
 		{
-			return 냼낦.SpreadPercentage;
+			return symbol.SpreadPercentage;
 		}
 
 	}

@@ -5,17 +5,17 @@ namespace 낿
 {
 
 	/// <summary>
-	/// Reports the trade count through the 넃 base.
+	/// Reports the trade count through the last-trade base.
 	/// </summary>
-	internal sealed class TradesProvider: 넃
+	internal sealed class TradesProvider: TradingPlatform.RTD.Server.LastTradeDataTopic
 	{
 
 		public TradesProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
 			: base(topicId, sendMessage, symbolId, connectionName) { }
 
-		protected override double 낿()
+		protected override double GetValue()
 		{
-			return 냼낦.Trades;
+			return symbol.Trades;
 		}
 
 	}

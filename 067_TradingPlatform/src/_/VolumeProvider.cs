@@ -5,17 +5,17 @@ namespace 낿
 {
 
 	/// <summary>
-	/// Reports traded volume through the 넃 base.
+	/// Reports traded volume through the last-trade base.
 	/// </summary>
-	internal sealed class VolumeProvider: 넃
+	internal sealed class VolumeProvider: TradingPlatform.RTD.Server.LastTradeDataTopic
 	{
 
 		public VolumeProvider(int topicId, Action<RtdMessageDataBase> sendMessage, string symbolId, string connectionName)
 			: base(topicId, sendMessage, symbolId, connectionName) { }
 
-		protected override double 낿()
+		protected override double GetValue()
 		{
-			return 냼낦.Volume;
+			return symbol.Volume;
 		}
 
 	}

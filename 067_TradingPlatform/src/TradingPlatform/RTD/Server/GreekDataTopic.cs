@@ -17,17 +17,17 @@ internal sealed class GreekDataTopic : OptionDataTopic
 
 	protected override double GetValue()
 	{
-		if (symbol != null && optionCalculator.IsCalculationAllowed(symbol, default(OptionPriceType)))
+		if (symbol != null && priceModel.IsCalculationAllowed(symbol, default(OptionPriceType)))
 		{
-			double d = optionCalculator.IV(symbol, default(OptionPriceType), 0d, 0d);
+			double d = priceModel.IV(symbol, default(OptionPriceType), 0d, 0d);
 			return greekType switch
 			{
 				GreekType.IV => d, 
-				GreekType.Delta => optionCalculator.Delta(symbol, d, 0d, 0d), 
-				GreekType.Gamma => optionCalculator.Gamma(symbol, d, 0d, 0d), 
-				GreekType.Theta => optionCalculator.Theta(symbol, d, 0d, 0d), 
-				GreekType.Vega => optionCalculator.Vega(symbol, d, 0d, 0d), 
-				GreekType.Rho => optionCalculator.Rho(symbol, d, 0d, 0d), 
+				GreekType.Delta => priceModel.Delta(symbol, d, 0d, 0d), 
+				GreekType.Gamma => priceModel.Gamma(symbol, d, 0d, 0d), 
+				GreekType.Theta => priceModel.Theta(symbol, d, 0d, 0d), 
+				GreekType.Vega => priceModel.Vega(symbol, d, 0d, 0d), 
+				GreekType.Rho => priceModel.Rho(symbol, d, 0d, 0d), 
 				_ => double.NaN, 
 			};
 		}
