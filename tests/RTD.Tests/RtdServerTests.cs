@@ -133,6 +133,21 @@ public class RtdServerTests
         Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(8));
     }
 
+    // Fault: a book topic names its connection fifth (after the level) and was looked up fourth, so not made again.
+    [Fact]
+    public void NamedConnectionReconnects_BookTopicIsMadeAgain()
+    {
+        using var excel = new ExcelSide();
+        string symbol = ExcelSide.AddSymbol(5, 6);
+        excel.Connect(11, 낖.냎, symbol, 낖.냂, "0", ExcelSide.Market.Name);
+        Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(11));
+
+        ExcelSide.Market.Disconnect();
+        ExcelSide.Market.Connect();
+        Assert.True(ExcelSide.Market.Connected);
+        Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(11));
+    }
+
     [Fact]
     public void OptionGreeks_FromTheOptionAndItsUnderlier()
     {

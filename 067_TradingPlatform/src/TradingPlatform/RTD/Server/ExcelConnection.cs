@@ -131,7 +131,8 @@ internal sealed class ExcelConnection : IDisposable
 				}
 				else
 				{
-					string connectionName = connectMsg.Strings.ElementAtOrDefault(3);
+					string kind = connectMsg.Strings.ElementAtOrDefault(0);
+					string connectionName = connectMsg.Strings.ElementAtOrDefault(kind == 낿.낖.냎 ? 4 : kind == 낿.낖.낭 ? 7 : 3);
 					if (!string.IsNullOrEmpty(connectionName))
 					{
 						if (!topicsByConnection.TryGetValue(connectionName, out var connectionTopics))
