@@ -4,8 +4,7 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace BybitVendor.Tests;
 
 /// <summary>
-/// The order entry's balance calculators from the factory the connection gives its order types: its vendor (the vendor's
-/// implementation lists no order types yet, so the connection's vendor is asked directly).
+/// The order entry's balance calculators, as it gets them: from the listed order type's factory (the connection's vendor).
 /// </summary>
 [Collection(BybitCollection.Name)]
 public sealed class BalanceCalculatorTests(BybitFixture fixture)
@@ -17,8 +16,9 @@ public sealed class BalanceCalculatorTests(BybitFixture fixture)
     {
         var symbol = fixture.Connection.BusinessObjects.GetSymbol(symbolId);
         var account = fixture.Connection.BusinessObjects.Accounts.Single();
-        var calculator = Assert.IsAssignableFrom<MultiAssetBalanceCalculator>(((IBalanceCalculatorFactory)fixture.Connection.Vendor).Invoke(symbol, account));
-        order = new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = side, OrderTypeId = OrderType.Limit, Price = price, Quantity = 0.1 };
+        var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit);
+        var calculator = Assert.IsAssignableFrom<MultiAssetBalanceCalculator>(limit.BalanceCalculatorFactory.Invoke(symbol, account));
+        order = new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = side, OrderTypeId = limit.Id, Price = price, Quantity = 0.1 };
         calculator.Populate(form, order);
         form.GetItemByName("Balance percent").Value = 50d;
         calculator.OnOrderSettingChanged("Balance percent", order);

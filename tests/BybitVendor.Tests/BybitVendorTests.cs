@@ -94,6 +94,17 @@ public sealed class BybitVendorTests
         Assert.Equal((100 + k % 50, 100 + k % 50 + 1, 1 + k % 7), (bars[^1].Open, bars[^1].Close, bars[^1].Volume));
     }
 
+    // job: the core lists the vendor's order types for a symbol; the last three only close a position (its SL/TP)
+    [Fact]
+    public void Symbol_ListsTheVendorsOrderTypes()
+    {
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SWAP");
+        var opening = new[] { OrderTypeBehavior.Market, OrderTypeBehavior.Limit, OrderTypeBehavior.Stop, OrderTypeBehavior.StopLimit, OrderTypeBehavior.TrailingStop };
+        Assert.Equal(opening, symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Select(t => t.Behavior));
+        var closing = new[] { OrderTypeBehavior.Stop, OrderTypeBehavior.Limit, OrderTypeBehavior.TrailingStop };
+        Assert.Equal(opening.Concat(closing), symbol.GetAlowedOrderTypes(OrderTypeUsage.All).Select(t => t.Behavior));
+    }
+
     [Fact]
     public void Account_PlacesAndCancelsLimitOrder()
     {
@@ -103,13 +114,14 @@ public sealed class BybitVendorTests
 
         // The vendor subscribes to its order updates on the private stream once connected.
         Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("order").Length > 0, 10000));
-        // The vendor's order-type ids are hidden strings: the limit type's id is the marker of its accessor.
+        // The listed limit type's id (a hidden string: the marker of its accessor) reaches the vendor's limit branch.
+        var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit).Id;
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
         {
             Symbol = symbol,
             Account = account,
             Side = Side.Sell,
-            OrderTypeId = "{낶}",
+            OrderTypeId = limit,
             Price = 150,
             Quantity = 0.5,
             TimeInForce = TimeInForce.GTC
@@ -123,7 +135,7 @@ public sealed class BybitVendorTests
         // More than the wallet holds is refused by the server.
         var tooMuch = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
         {
-            Symbol = symbol, Account = account, Side = Side.Sell, OrderTypeId = "{낶}", Price = 150, Quantity = 1.6, TimeInForce = TimeInForce.GTC
+            Symbol = symbol, Account = account, Side = Side.Sell, OrderTypeId = limit, Price = 150, Quantity = 1.6, TimeInForce = TimeInForce.GTC
         });
         Assert.Equal(TradingOperationResultStatus.Failure, tooMuch.Status);
         Assert.Equal("[order.create] Insufficient balance..", tooMuch.Message);
@@ -155,10 +167,11 @@ public sealed class BybitVendorTests
         Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("position").Length > 0, 10000));
         Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishTrade("BTCUSDT", 30000, 1, "Buy") >= 0, 1000));
 
-        // the market type's id is the marker of its hidden accessor
+        // the listed market type's id (the marker of its hidden accessor)
+        var market = contract.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
         {
-            Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = "{낕}", Quantity = 0.02, TimeInForce = TimeInForce.IOC
+            Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = market, Quantity = 0.02, TimeInForce = TimeInForce.IOC
         });
         Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
         Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 5000));

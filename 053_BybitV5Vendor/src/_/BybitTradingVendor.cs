@@ -497,6 +497,15 @@ namespace 낗
             return list;
         }
 
+        /// <summary>The types PlaceOrder and ModifyOrder take (by their ids), the position's stop loss, take profit and trailing profit among them.</summary>
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
+        {
+            new BybitMarketOrderType(TimeInForce.IOC, TimeInForce.FOK), new BybitLimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+            new BybitStopOrderType(TimeInForce.GTC), new BybitStopLimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+            new BybitTrailingStopOrderType(TimeInForce.GTC),
+            new BybitStopLossOrderType(), new BybitTakeProfitOrderType(), new BybitTrailingProfitOrderType()
+        };
+
         /// <inheritdoc />
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
         {

@@ -94,6 +94,7 @@ namespace 낗 {
 
 
     internal class BybitStopLimitOrderType : StopLimitOrderType {
+        public override string Id => a.k.낢();
         /// <summary>
         /// The base type's SL/TP prices for this order type are measured as offsets rather than
         /// absolute prices.
@@ -155,6 +156,7 @@ namespace 낗 {
     }
 
     internal class BybitStopOrderType : StopOrderType {
+        public override string Id => a.k.낲();
         public BybitStopOrderType(params TimeInForce[] timeInForces) : base(timeInForces) => SLTPPriceMeasurement = PriceMeasurement.Offset;
         public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings) {
             var settings = base.GetOrderSettings(parameters, formatSettings);
@@ -214,6 +216,7 @@ namespace 낗 {
     }
 
     internal class BybitTrailingStopOrderType : TrailingStopOrderType {
+        public override string Id => a.k.낵();
         public BybitTrailingStopOrderType(params TimeInForce[] timeInForces) : base(timeInForces) { }
         public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings) {
             var settings = base.GetOrderSettings(parameters, formatSettings);

@@ -766,6 +766,8 @@ namespace 낗
     
     internal class BybitLimitOrderType : LimitOrderType
     {
+        public override string Id => a.k.낶();
+
         public BybitLimitOrderType(params TimeInForce[] timeInForces) : base(timeInForces)
         {
             // TP and SL are entered as offsets from the entry price rather than as absolute
@@ -822,6 +824,8 @@ namespace 낗
 
     internal class BybitMarketOrderType : MarketOrderType
     {
+        public override string Id => a.k.낕();
+
         public BybitMarketOrderType(params TimeInForce[] timeInForces) : base(timeInForces)
         {
             SLTPPriceMeasurement = PriceMeasurement.Offset;
