@@ -84,6 +84,27 @@ public sealed class EmulatorTests
     }
 
     [Fact]
+    public void OffersItsOwnOrderTypes_ATrailingStopPlacedByItsIdFollowsTheBid()
+    {
+        // Job: the connection's order types are the emulator's own (GetAllowedOrderTypes), with the ids its engine takes.
+        using var emulator = new Emulator();
+        var types = emulator.Symbol.GetAlowedOrderTypes();
+        Assert.Equal(new[] { Emulator.Market, Emulator.Limit, Emulator.Stop, DataChangeUtilities.납() }, types.Select(t => t.Id));
+        Assert.Equal(OrderType.TrailingStop, types[3].Name);
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = emulator.Symbol, Account = emulator.Account, Side = Side.Sell, OrderTypeId = types[3].Id, Quantity = 1, TrailOffset = 2, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        emulator.Book(asks: new[] { (100.5d, 5d) }, bids: new[] { (100d, 5d) });
+        Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Orders.SingleOrDefault()?.TriggerPrice == 99.5, "the trailing trigger");
+        emulator.Book(asks: new[] { (99.5d, 5d) }, bids: new[] { (99.25d, 5d) });
+        Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Positions.Length == 1, "the triggered trailing stop");
+        Assert.Equal((Side.Sell, 99.25), (emulator.Connection.BusinessObjects.Positions[0].Side, emulator.Connection.BusinessObjects.Positions[0].OpenPrice));
+    }
+
+    [Fact]
     public void OpenPosition_IsValuedAtTheBid_AndClosingItRealizesTheProfitIntoTheBalance()
     {
         using var emulator = new Emulator();

@@ -357,6 +357,13 @@ namespace TradingEmulator
 			return result;
 		}
 
+		// the emulator's own order types, one for each type ValidateOrder takes
+		public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+		{
+			var tifs = new[] { TimeInForce.GTC, TimeInForce.Day, TimeInForce.GTD, TimeInForce.IOC, TimeInForce.FOK };
+			return new List<OrderType> { new EmulatorMarketOrderType(tifs), new EmulatorLimitOrderType(tifs), new EmulatorStopOrderType(tifs), new EmulatorTrailingStopOrderType(tifs) };
+		}
+
 		public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters orderRequest)
 		{
 			var orderResult = TradingOperationResult.CreateSuccess(orderRequest.RequestId);

@@ -98,6 +98,8 @@ namespace TradingEmulator.EmulatorApi
 		{
 		}
 
+		public override string Id => DataChangeUtilities.냬();
+
 		/// <summary>
 		/// Each order type appends the same extra settings after the platform's own settings for
 		/// that order type.
@@ -116,6 +118,8 @@ namespace TradingEmulator.EmulatorApi
 		{
 		}
 
+		public override string Id => DataChangeUtilities.낷();
+
 		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			var settings = base.GetOrderSettings(parameters, formatSettings);
@@ -130,6 +134,8 @@ namespace TradingEmulator.EmulatorApi
 		{
 		}
 
+		public override string Id => DataChangeUtilities.냯();
+
 		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
 			var settings = base.GetOrderSettings(parameters, formatSettings);
@@ -143,6 +149,8 @@ namespace TradingEmulator.EmulatorApi
 		public EmulatorTrailingStopOrderType(params TimeInForce[] allowedTimeInForce) : base(allowedTimeInForce)
 		{
 		}
+
+		public override string Id => DataChangeUtilities.납();
 
 		public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
 		{
