@@ -88,6 +88,13 @@ namespace ElraZo
         /// <summary>The vendor lists no fixed symbols: each is looked up by id (GetNonFixedSymbol).</summary>
         public override bool AllowNonFixedList => true;
 
+        /// <summary>The order types and durations PlaceOrder sends (ToBrokerageOrderType, ToBrokerageDuration).</summary>
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+        {
+            var tifs = new[] { TimeInForce.GoodForDay, TimeInForce.GoodTillCancelled, TimeInForce.ExtendedGoodForDay, TimeInForce.ExtendedGoodTillCancelled };
+            return new List<OrderType> { new MarketOrderType(tifs), new LimitOrderType(tifs), new StopOrderType(tifs), new StopLimitOrderType(tifs) };
+        }
+
         public static VendorMetaData GetVendorMetaData() => new()
         {
             VendorName = VENDOR_NAME,

@@ -94,6 +94,23 @@ public sealed class ElraZoVendorTests
     }
 
     [Fact]
+    public void OffersTheOrderTypesItSends_AStopLimitOrderReachesTheBrokerage()
+    {
+        // Job: the connection's order types are the four PlaceOrder maps (GetAllowedOrderTypes), placed by their ids.
+        var msft = fixture.Symbol("MSFT");
+        var types = msft.GetAlowedOrderTypes();
+        Assert.Equal(new[] { OrderType.Market, OrderType.Limit, OrderType.Stop, OrderType.StopLimit }, types.Select(t => t.Id));
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = msft, Account = fixture.Connection.BusinessObjects.GetAccount(ElraZoFixture.AccountId), Side = Side.Buy, OrderTypeId = types[3].Id,
+            Price = 386, TriggerPrice = 385, Quantity = 1, TimeInForce = types[3].AllowedTifs[1]
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        var sent = fixture.Server.LastOrderRequest;
+        Assert.Equal(("stop_limit", "386", "385", "gtc"), (sent["type"], sent["price"], sent["stop"], sent["duration"]));
+    }
+
+    [Fact]
     public void SellingMoreThanHeldIsRefused_SellingTheHoldingClosesIt()
     {
         // the position loaded at connect (position ids are the server's)
