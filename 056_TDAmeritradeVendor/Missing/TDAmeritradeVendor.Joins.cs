@@ -55,6 +55,13 @@ namespace TDAmeritradeVendor
         private static string Convert(Side side, string assetType) => GetInstruction(side, assetType);
         private static string Convert(string assetType) => assetType;
 
+        /// <summary>The order types PlaceOrder sends (market, limit, stop) and the durations GetDuration maps.</summary>
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
+        {
+            var tifs = new[] { TimeInForce.Day, TimeInForce.GTC, TimeInForce.IOC };
+            return new List<OrderType> { new MarketOrderType(tifs), new LimitOrderType(tifs), new StopOrderType(tifs) };
+        }
+
         private void AddUnknownExchange(string exchange) => RegisterUnknownExchange(exchange);
 
         /// <summary>An exchange outside the fixed list: logged once per exchange, its symbols skipped.</summary>

@@ -121,6 +121,25 @@ public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
     }
 
     [Fact]
+    public void OffersTheOrderTypesPlaceOrderSends_ALimitOrderReachesTheBroker()
+    {
+        // Job: the vendor's order types (GetAllowedOrderTypes) are the three PlaceOrder builds; a limit one placed by its id.
+        // The program lists no connection of the part (its GetVendorMetaData is empty), so the vendor is asked directly.
+        var types = f.Vendor.GetAllowedOrderTypes(CancellationToken.None);
+        Assert.Equal(new[] { OrderType.Market, OrderType.Limit, OrderType.Stop }, types.Select(t => t.Id));
+        f.Vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
+        var placed = f.Vendor.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Account = BrokerFixture.Create<Account>(new MessageAccount { AccountId = f.Server.AccountId }, null),
+            SymbolId = "MSFT", Side = Side.Buy, OrderTypeId = types[1].Id, Price = 380.5, Quantity = 2, TimeInForce = TimeInForce.GTC
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        var order = Assert.Single(f.Server.Orders.Values);
+        f.Server.Orders.Clear();
+        Assert.Equal((Constants.OrderTypeLimit, 380.5), ((string)order["orderType"], (double)order["price"]));
+    }
+
+    [Fact]
     public async Task AccountActivityFillBecomesTrade()
     {
         var fill = new OrderFillMessage
