@@ -200,6 +200,13 @@ public class ChartInfoTests
     {
         public static readonly Dictionary<(TemplateType, string, string), IList<SettingItem>> Templates = new();
 
+        /// <summary>The count of a group's templates, read under the store's lock (the manager saves on its own thread).</summary>
+        public static int Count(string group)
+        {
+            lock (Templates)
+                return Templates.Count(t => t.Key.Item2 == group);
+        }
+
         protected override object Invoke(MethodInfo targetMethod, object[] args)
         {
             lock (Templates)
@@ -249,7 +256,7 @@ public class ChartInfoTests
             string group = (string)type.GetProperty("GroupName", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(manager)!;
             foreach (var name in new[] { "T10", "T2" })
                 Call(manager, "AddTemplate", New("Plugins.GroupTabItems.TemplateMenuItem", name, group, new List<SettingItem> { new SettingItemInteger("Bars", name.Length) }));
-            for (int i = 0; i < 100 && TemplateStore.Templates.Count(t => t.Key.Item2 == group) < 2; i++)
+            for (int i = 0; i < 100 && TemplateStore.Count(group) < 2; i++)
                 Thread.Sleep(20);
 
             var fresh = Activator.CreateInstance(type, true)!; // a new session's manager: only the store has them
