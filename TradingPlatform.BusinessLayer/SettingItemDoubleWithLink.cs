@@ -7,6 +7,8 @@ public class SettingItemDoubleWithLink : SettingItemDouble
 
     public string LinkText { get; set; }
 
+    public override SettingItemType Type => SettingItemType.DoubleWithLink;
+
     public SettingItemDoubleWithLink(string name, double value, Action<object> linkAction, int sortIndex = 0)
         : base(name, value, sortIndex)
     {

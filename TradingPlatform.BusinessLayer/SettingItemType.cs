@@ -14,6 +14,8 @@ public enum SettingItemType
     Alignment,
     /// <summary>046's order entry quick buttons.</summary>
     QuickButtons,
+    /// <summary>A number with a link beside it (<see cref="SettingItemDoubleWithLink"/>).</summary>
+    DoubleWithLink,
     // the chart overlays' names (h/chartE)
     Bool = Boolean,
     Enum = Selector,

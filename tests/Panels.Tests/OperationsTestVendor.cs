@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace Panels.Tests;
 
-/// <summary>A second test broker: one account, a deposit operation (confirmed before it runs), minute bars of any range
+/// <summary>A second test broker: one account, a deposit operation (confirmed before it runs; its amount has a link), minute bars of any range
 /// and the positions the tests push.</summary>
 public class OperationsTestVendor : Vendor
 {
@@ -22,7 +22,8 @@ public class OperationsTestVendor : Vendor
         {
             Name = "Deposit",
             ButtonText = "Deposit",
-            Settings = new List<SettingItem> { new SettingItemDouble("Amount", 0d) },
+            // the amount's link fills in the most, as 022's margin borrow/repay amounts do
+            Settings = new List<SettingItem> { new SettingItemDoubleWithLink("Amount", 0d, s => ((SettingItemDouble)s).Value = ((SettingItemDouble)s).Maximum) { Maximum = 1000, LinkText = "Max" } },
             BuildConfirmationHandler = s => $"Deposit {s.GetItemByName("Amount").Value}?",
             ExecuteHandler = s => { lock (this.Deposits) this.Deposits.Add((double)s.GetItemByName("Amount").Value); }
         }

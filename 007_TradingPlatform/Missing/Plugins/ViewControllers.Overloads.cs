@@ -10,6 +10,14 @@ public abstract partial class SettingItemViewController
     { }
 }
 
+public partial class SettingItemNumberViewController<T>
+{
+    /// <summary>A number editor whose template is the one of its setting kind (e.g. the number with a link).</summary>
+    protected SettingItemNumberViewController(IHtmlBindable bindedObject, SettingItem settingItem, SettingItemType settingItemType, string parentId = null)
+        : this(bindedObject, settingItem, GetTemplateId(settingItemType.ToString()), parentId)
+    { }
+}
+
 public partial class DropDownViewController
 {
     /// <summary>Localizes the items with the program's own texts (no plugin folder).</summary>

@@ -37,7 +37,7 @@ namespace Pictures
 
 			// The link label is taken from LinkText and pushed to the view at once, so it shows
 			// before any change notification.
-			Bind(linkViewController, nameof(LinkViewController.Label), nameof(SettingItemDoubleWithLink.LinkText)).ApplyValue();
+			Bind(linkViewController, nameof(LinkViewController.Text), nameof(SettingItemDoubleWithLink.LinkText)).ApplyValue();
 			Bind(linkViewController, nameof(LinkViewController.Visible));
 			Bind(linkViewController, nameof(LinkViewController.Enabled));
 		}

@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
     /// Editor for a single numeric setting; T must be int, double or long, or the template name and
     /// converter come back null.
     /// </summary>
-    public class SettingItemNumberViewController<T> : SettingItemViewController where T : struct
+    public partial class SettingItemNumberViewController<T> : SettingItemViewController where T : struct
     {
         private readonly NumericViewController numericViewController;
         

@@ -258,6 +258,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     case SettingItemType.HotkeyList:
                         result = new 넎.HotkeyListViewController(bindedObject, settingItem, parentId);
                         break;
+                    case SettingItemType.DoubleWithLink:
+                        result = new global::Pictures.SettingItemDoubleWithLinkViewController(bindedObject, settingItem, parentId);
+                        break;
                     case SettingItemType.Alignment:
                         result = new Settings.SettingItemAlignmentViewController(bindedObject, settingItem, parentId);
                         break;
