@@ -127,4 +127,26 @@ public class ChartRestTests
         Assert.Equal(System.Drawing.Color.Red.ToArgb(), mode.GetStyle(Area(600)).Item1.Color.ToArgb());
         Assert.NotEqual(System.Drawing.Color.Red.ToArgb(), mode.GetStyle(Area(400)).Item1.Color.ToArgb());
     }
+
+    // A Fibonacci drawing's levels (SettingItemFibonacciLevelOptions) get their editor in the settings container (before:
+    // "unknown setting type"); its add button adds a level, which the drawing takes when the settings are applied.
+    [Fact]
+    public void A_level_added_in_a_fibonacci_drawings_settings_reaches_the_drawing()
+    {
+        Install();
+        var tool = DataCacheTool.Create(DrawingType.FibonacciRetracement);
+        int count = ((List<TradingPlatform.BusinessLayer.Utils.FibonacciLevelOptions>)tool.Settings.OfType<SettingItemFibonacciLevelOptions>().Single().Value).Count;
+        var browser = Headless.Create<IHtmlBindable>();
+        var container = new TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemContainerViewController(browser, "settings");
+        container.Initialize();
+        // the settings screen's "levels" group
+        container.Settings = tool.Settings.OfType<SettingItemFibonacciLevelOptions>().ToList<SettingItem>();
+
+        ((Headless)(object)browser).Handlers.Single(h => h.Key.Id.Contains("냄낕") && h.Key.Event == "click").Value(null, null);
+        tool.Settings = container.Settings;
+
+        var levels = (List<TradingPlatform.BusinessLayer.Utils.FibonacciLevelOptions>)tool.Settings.OfType<SettingItemFibonacciLevelOptions>().Single().Value;
+        Assert.Equal(count + 1, levels.Count);
+        Assert.True(levels[^1].IsEnabled);
+    }
 }

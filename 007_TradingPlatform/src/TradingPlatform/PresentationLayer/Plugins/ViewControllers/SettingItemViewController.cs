@@ -156,12 +156,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     case SettingItemType.TimeZone:
                         result = new SettingItemTimeZoneViewController(bindedObject, settingItem, parentId);
                         break;
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.FibonacciLevelOptions:
                         result = new SettingItemFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId, g.qf.냞냕());
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.IxvevioFibonacciLevelOptions:
                         result = new SettingItemIxvevioFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId);
                         break;

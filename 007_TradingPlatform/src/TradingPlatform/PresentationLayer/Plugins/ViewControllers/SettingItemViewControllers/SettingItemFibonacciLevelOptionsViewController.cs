@@ -96,7 +96,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
         {
             // Both the model list and the view list are updated; the row indexes are not
             // renumbered here.
-            levels.Remove(viewController.FibonacciLevel);
+            levels.Remove(viewController.LevelOptions);
             levelViewControllers.Remove(viewController);
             SettingItem.Value = levels;
             OnValueChanged();
@@ -132,7 +132,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
             viewController.Initialize();
             viewController.Populate();
             viewController.ValueChanged += OnLevelValueChanged;
-            viewController.RemoveClicked += OnLevelRemoveClicked;
+            viewController.Removed += OnLevelRemoveClicked;
             levelViewControllers.Add(viewController);
             // Indexes are renumbered from zero after each add, so the newest row always gets Count
             // - 1.

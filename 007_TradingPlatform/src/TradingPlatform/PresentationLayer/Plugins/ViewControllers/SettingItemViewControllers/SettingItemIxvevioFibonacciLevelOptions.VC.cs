@@ -8,10 +8,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
 	/// <summary>
 	/// Represents an attribute setting control for plugin setting control.
 	/// </summary>
-	public class SettingItemIxvevioFibonacciLevelOptionsViewController : SettingItemFibonacciLevelOptionsViewController
+	public partial class SettingItemIxvevioFibonacciLevelOptionsViewController : SettingItemFibonacciLevelOptionsViewController
 	{
 		/// <summary>
-		/// The base class is given FibonacciGoldenRatioLevels as its starting set of levels.
+		/// The base class is given the FibonacciGoldenRatioLevels template.
 		/// </summary>
 		public SettingItemIxvevioFibonacciLevelOptionsViewController(IHtmlBindable bindedObject, SettingItem settingItem, string parentId = null)
 			: base(bindedObject, settingItem, parentId, FibonacciGoldenRatioLevels)
@@ -34,7 +34,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
 		/// <summary>
 		/// Builds the per-level editor panel, with its id derived from this controller's ElementId.
 		/// </summary>
-		private protected override 넎낓 낿(FibonacciLevelOptions fibonacciLevelOptions)
+		private protected override 넎낓 CreateFibonacciViewController(FibonacciLevelOptions fibonacciLevelOptions)
 		{
 			return new 냤냂(BindedObject, fibonacciLevelOptions, ElementId + "FibRetracementStudyView_ック");
 		}
