@@ -156,12 +156,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     case SettingItemType.TimeZone:
                         result = new SettingItemTimeZoneViewController(bindedObject, settingItem, parentId);
                         break;
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.FibonacciLevelOptions:
                         result = new SettingItemFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId, g.qf.냞냕());
                         break;
 #endif
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.IxvevioFibonacciLevelOptions:
                         result = new SettingItemIxvevioFibonacciLevelOptionsViewController(bindedObject, settingItem, parentId);
                         break;
@@ -257,6 +257,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     // The hotkeys list (SettingItemHotkeyList) had no case, so no editor was made for it (h/editors).
                     case SettingItemType.HotkeyList:
                         result = new 넎.HotkeyListViewController(bindedObject, settingItem, parentId);
+                        break;
+                    case SettingItemType.DoubleWithLink:
+                        result = new global::Pictures.SettingItemDoubleWithLinkViewController(bindedObject, settingItem, parentId);
                         break;
                     case SettingItemType.Alignment:
                         result = new Settings.SettingItemAlignmentViewController(bindedObject, settingItem, parentId);
