@@ -20,6 +20,13 @@ namespace PoloniexVendor
             set => PoloniexConstants.ConnectionCancellationToken = value;
         }
 
+        /// <summary>The order types PlaceOrder handles (market, sent as an aggressive limit, and limit) with the durations it maps (IOC and FOK on the exchange account only).</summary>
+        public static IList<OrderType> AllowedOrderTypes()
+        {
+            var tifs = new[] { TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK };
+            return new List<OrderType> { new MarketOrderType(tifs), new LimitOrderType(tifs) };
+        }
+
         public static MessageSymbol ToMessageSymbol(this PoloniexTicker ticker) => PoloniexConstants.GetSymbol(ticker);
 
         public static MessageAsset ToMessageAsset(this PoloniexCurrency currency) => PoloniexConstants.GetAsset(currency);

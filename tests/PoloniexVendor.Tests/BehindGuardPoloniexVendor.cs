@@ -232,6 +232,8 @@ public sealed class BehindGuardPoloniexVendor : Vendor
         return result;
     }
 
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => PoloniexExtensions.AllowedOrderTypes();
+
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters request)
     {
         if (!tickerById.TryGetValue(request.Symbol.Id, out var ticker))

@@ -95,6 +95,15 @@ public sealed class PoloniexVendorTests
     }
 
     [Fact]
+    public void SymbolOffersTheOrderTypesPlaceOrderHandles()
+    {
+        // Job: the connection's order types (GetAllowedOrderTypes) are market and limit with GTC, IOC, FOK; the limit id is placed below.
+        var types = fixture.Connection.BusinessObjects.GetSymbol("148").GetAlowedOrderTypes();
+        Assert.Equal(new[] { OrderType.Market, OrderType.Limit }, types.Select(t => t.Id));
+        Assert.All(types, t => Assert.Equal(new[] { TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK }, t.AllowedTifs));
+    }
+
+    [Fact]
     public void AccountsAndBalances_PlacesAndCancelsALimitOrder()
     {
         var accounts = fixture.Connection.BusinessObjects.Accounts;

@@ -886,6 +886,8 @@ namespace PoloniexVendor
             return resultArray;
         }
 
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => PoloniexExtensions.AllowedOrderTypes();
+
         /// <summary>
         /// Places an order.
         /// </summary>
