@@ -131,6 +131,15 @@ public sealed class LmaxClientTests
     }
 
     [Fact]
+    public void VendorOffersTheOrderTypesPlaceOrderCompares()
+    {
+        // Job: the vendor's order types (GetAllowedOrderTypes, the vendor itself stays behind its guard) carry the ids PlaceOrder maps to market, limit and stop specifications.
+        var types = LMAXVendor.OrderTypePatterns.Allowed();
+        Assert.Equal(new[] { (a.w.낝(), OrderTypeBehavior.Market), (a.w.낕(), OrderTypeBehavior.Limit), (a.w.낢(), OrderTypeBehavior.Stop) }, types.Select(t => (t.Id, t.Behavior)));
+        Assert.All(types, t => Assert.Equal(new[] { TradingPlatform.BusinessLayer.TimeInForce.Day, TradingPlatform.BusinessLayer.TimeInForce.GTC, TradingPlatform.BusinessLayer.TimeInForce.IOC, TradingPlatform.BusinessLayer.TimeInForce.FOK }, t.AllowedTifs));
+    }
+
+    [Fact]
     public void RejectedInstructions_GiveTheBrokersReason()
     {
         Assert.False(fixture.Client.PlaceOrder(new MarketOrderSpecification("3001", 9999, 1m, TimeInForce.ImmediateOrCancel, null, null), out string error));

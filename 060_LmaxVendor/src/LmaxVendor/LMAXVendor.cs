@@ -1269,6 +1269,8 @@ namespace LMAXVendor
         }
         #region Trade
         
+        public override IList<TradingPlatform.BusinessLayer.OrderType> GetAllowedOrderTypes(CancellationToken token) => OrderTypePatterns.Allowed();
+
         /// <summary>
         /// Places order
         /// </summary>
