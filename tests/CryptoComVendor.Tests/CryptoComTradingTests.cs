@@ -208,4 +208,18 @@ public class CryptoComTradingTests : IDisposable
         Assert.Contains("invalid quantity", refused.Message);
         Assert.Empty(server.Orders);
     }
+
+    // The order entry's limit type, placed by its listed id, reaches the exchange as a limit with its price (ids were plain, PlaceOrder compared hidden ones).
+    [Fact]
+    public void ListedLimitTypeIdPlacesALimitOrder()
+    {
+        var vendor = Connect("key1", "secret1", false);
+        var limit = vendor.GetAllowedOrderTypes(CancellationToken.None).Single(t => t.Behavior == OrderTypeBehavior.Limit);
+
+        var placed = Order(vendor, Side.Buy, 99, 1, limit.Id);
+
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        Assert.Equal(99.0, (double)server.Orders[placed.OrderId]["price"]);
+        Assert.Equal("LIMIT", (string)server.Orders[placed.OrderId]["order_type"]);
+    }
 }

@@ -16,6 +16,8 @@ namespace 넌
 			this.vendor = vendor;
 		}
 
+		public override string Id => a.o.낗();
+
 		/// <summary>
 		/// Adds vendor options only for new orders; modify and other request types get the base
 		/// settings unchanged.

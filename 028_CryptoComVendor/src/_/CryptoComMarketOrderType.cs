@@ -17,6 +17,8 @@ namespace 넌
 			this.vendor = vendor;
 		}
 
+		public override string Id => a.o.낙();
+
 
 		/// <summary>
 		/// For new orders only; adds the trade mode selector under the same margin conditions, and

@@ -16,6 +16,8 @@ namespace 넌
 			this.vendor = vendor;
 		}
 
+		public override string Id => a.o.냀();
+
 
 		/// <summary>
 		/// For new orders only; stop-limit orders get the trade mode selector under the margin

@@ -17,6 +17,8 @@ namespace 넌
 			this.vendor = vendor;
 		}
 
+		public override string Id => a.o.냕();
+
 
 		/// <summary>
 		/// For new orders only; stop orders get the trade mode selector under the margin conditions
