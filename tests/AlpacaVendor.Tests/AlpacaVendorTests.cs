@@ -160,6 +160,26 @@ public sealed class AlpacaVendorTests
         Assert.Contains("asset \"XYZ\" is not tradable", result.Message);
     }
 
+    [Fact]
+    public void ListedLimitTypeIdPlacesALimitOrderThatComesBackWithThatType()
+    {
+        // the order entry's limit type (its id was plain while the vendor compares the hidden one) places a limit with its price
+        var limit = fixture.Connection.OrderTypes.Single(t => t.Behavior == OrderTypeBehavior.Limit);
+        var symbol = fixture.Symbol(fixture.Msft);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = symbol, Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = limit.Id, Price = 390, Quantity = 1, TimeInForce = TimeInForce.Day
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        var sent = fixture.Server.Orders.Last(o => (string)o["symbol"] == symbol.Name);
+        Assert.Equal(("limit", "390"), ((string)sent["type"], (string)sent["limit_price"]));
+        AlpacaFixture.WaitFor(() => Core.Instance.GetOrderById((string)sent["id"], fixture.Connection.Id) != null, "the order");
+        var order = Core.Instance.GetOrderById((string)sent["id"], fixture.Connection.Id);
+        Assert.Same(limit, order.OrderType);
+        Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        AlpacaFixture.WaitFor(() => Core.Instance.GetOrderById(order.Id, fixture.Connection.Id) == null, "the order to leave");
+    }
+
     private TradingOperationResult PlaceMarket(Symbol symbol, Side side, double quantity)
         => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
         {

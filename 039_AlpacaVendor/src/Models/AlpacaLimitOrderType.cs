@@ -13,6 +13,8 @@ namespace AlpacaVendor.Models
         {
         }
 
+        public override string Id => a.g.넁();
+
         /// <summary>
         /// The flag setting is added only for limit orders; sort indexes 10 and 20 place the flag
         /// before the string setting.

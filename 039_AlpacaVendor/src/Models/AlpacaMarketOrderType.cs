@@ -13,6 +13,8 @@ namespace AlpacaVendor.Models
         {
         }
 
+        public override string Id => a.g.냚();
+
         /// <summary>
         /// Adds only the string setting, at sort index 20; market orders get no flag setting.
         /// </summary>
