@@ -243,7 +243,7 @@ namespace 낭
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
         {
             List<OrderType> orderTypes = new List<OrderType>();
-            orderTypes.Add(new MarketOrderType(new TimeInForce[]
+            orderTypes.Add(new BellaVioMarketOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -251,7 +251,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new LimitOrderType(new TimeInForce[]
+            orderTypes.Add(new BellaVioLimitOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -259,7 +259,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new StopOrderType(new TimeInForce[]
+            orderTypes.Add(new BellaVioStopOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -267,7 +267,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new StopLimitOrderType(new TimeInForce[]
+            orderTypes.Add(new BellaVioStopLimitOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -275,7 +275,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new TrailingStopOrderType(new TimeInForce[]
+            orderTypes.Add(new BellaVioTrailingStopOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
