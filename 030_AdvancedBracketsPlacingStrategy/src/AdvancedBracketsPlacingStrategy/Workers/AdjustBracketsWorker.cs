@@ -456,7 +456,8 @@ namespace AdvancedBracketsPlacingStrategy.Workers
 
         private void CoreOnOrderRemoved(Order order)
         {
-            otherOrdersSet.Remove(order.Id);
+            lock (otherOrdersSet)
+                otherOrdersSet.Remove(order.Id);
 
             // In StopLosses scope there is no server OCO, so removal of the stop cancels the
             // tracked takes locally.
@@ -581,7 +582,8 @@ namespace AdvancedBracketsPlacingStrategy.Workers
             {
                 // Successful modifications of our own brackets are not recorded. Any other order
                 // that was placed successfully is added to otherOrdersSet, so FindStops and
-                // FindTakes exclude it.
+                // FindTakes exclude it. Requests are performed on the caller's thread and orders are
+                // removed on the core's, so the set is changed under its lock.
                 if (requestParameters is ModifyOrderRequestParameters modifyOrderRequestParameters
                     && (modifyOrderRequestParameters.OrderId == currentStopId || currentTakesIds.Contains(modifyOrderRequestParameters.OrderId)))
                 {
@@ -590,7 +592,8 @@ namespace AdvancedBracketsPlacingStrategy.Workers
 
                 if (!string.IsNullOrEmpty(result.OrderId))
                 {
-                    otherOrdersSet.Add(result.OrderId);
+                    lock (otherOrdersSet)
+                        otherOrdersSet.Add(result.OrderId);
                 }
 
                 return;
