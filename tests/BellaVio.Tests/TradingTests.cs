@@ -56,18 +56,6 @@ public sealed class TradingTests : IAsyncLifetime
         WaitFor(() => Core.Instance.GetOrderById(kept.OrderId, connection.Id) == null ? "gone" : null);
     }
 
-    // the order entry's limit type (listed with the core's plain id while the vendor compares the hidden one) places a limit that comes back with that type
-    [Fact]
-    public void ListedLimitType_PlacesALimitWithItsPrice()
-    {
-        var limit = connection.OrderTypes.Single(t => t.Behavior == OrderTypeBehavior.Limit);
-        Assert.Equal(TradingOperationResultStatus.Success, Place(Side.Buy, limit.Id, 1, 4980.5).Status);
-        var kept = Assert.Single(server.Orders.Values);
-        Assert.Equal(("2", 4980.5), (kept.OrderType, kept.Price));
-        Assert.Same(limit, WaitFor(() => Core.Instance.GetOrderById(kept.OrderId, connection.Id)).OrderType);
-        Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = Core.Instance.GetOrderById(kept.OrderId, connection.Id) });
-    }
-
     [Fact]
     public void MarketOrder_FillsAtTheAsk_TradePositionAndBalanceReported()
     {

@@ -243,7 +243,7 @@ namespace 낭
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
         {
             List<OrderType> orderTypes = new List<OrderType>();
-            orderTypes.Add(new BellaVioMarketOrderType(new TimeInForce[]
+            orderTypes.Add(new MarketOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -251,7 +251,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new BellaVioLimitOrderType(new TimeInForce[]
+            orderTypes.Add(new LimitOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -259,7 +259,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new BellaVioStopOrderType(new TimeInForce[]
+            orderTypes.Add(new StopOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -267,7 +267,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new BellaVioStopLimitOrderType(new TimeInForce[]
+            orderTypes.Add(new StopLimitOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
@@ -275,7 +275,7 @@ namespace 낭
             {
                 SLTPPriceMeasurement = PriceMeasurement.Offset
             });
-            orderTypes.Add(new BellaVioTrailingStopOrderType(new TimeInForce[]
+            orderTypes.Add(new TrailingStopOrderType(new TimeInForce[]
             {
                 TimeInForce.GTC,
                 TimeInForce.Day
