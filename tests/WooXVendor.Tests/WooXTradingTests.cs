@@ -79,6 +79,28 @@ public sealed class WooXTradingTests
         WooXFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) == null, "the cancel's report");
     }
 
+    // the order entry's limit type (listed by the connection, it offered none) places a limit; its form's comment goes out as the order's tag
+    [Fact]
+    public void ListedLimitType_PlacesALimitWithItsFormsSettings()
+    {
+        WaitForStream();
+        var limit = fixture.Connection.OrderTypes.Single(t => t.Behavior == OrderTypeBehavior.Limit);
+        var request = new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Spot), Account = Account, Side = Side.Sell, OrderTypeId = limit.Id,
+            Price = 160, Quantity = 0.2, TimeInForce = TimeInForce.GTC
+        };
+        request.AdditionalParameters = limit.GetOrderSettings(request, null);
+        request.AdditionalParameters.OfType<SettingItemString>().Single().Value = "from-the-form";
+        var placed = Core.Instance.PlaceOrder(request);
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        WooXFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) != null, "the new order's report");
+        var order = Core.Instance.GetOrderById(placed.OrderId);
+        Assert.Equal((160d, 0.2, "from-the-form"), (order.Price, order.TotalQuantity, order.Comment));
+        Assert.Same(limit, order.OrderType);
+        Assert.True(Core.Instance.CancelOrder(order).Status == TradingOperationResultStatus.Success);
+    }
+
     [Fact]
     public void FilledOrder_IsClosedAndReportedAsTradeWithNewBalances()
     {

@@ -7,6 +7,7 @@ namespace WooXConnector
     using TradingPlatform.BusinessLayer.Utils;
     using WooXConnector.Models;
     using WooXConnector.Localization;
+    using WooXVendor.API;
 
     #endregion
 
@@ -17,6 +18,9 @@ namespace WooXConnector
         {
 
         }
+
+        /// <summary>The id the trading vendor's PlaceOrder compares.</summary>
+        public override string Id => WooXStrings.LimitOrderType();
 
         /// <summary>
         /// Post-only is offered only for Crypto symbols and reduce-only only for Futures symbols.
@@ -47,6 +51,9 @@ namespace WooXConnector
         {
 
         }
+
+        /// <summary>The id the trading vendor's PlaceOrder compares.</summary>
+        public override string Id => WooXStrings.MarketOrderType();
 
         /// <summary>
         /// Market orders get no post-only or hidden settings, only reduce-only for Futures symbols
@@ -174,6 +181,9 @@ namespace WooXConnector
 
         }
 
+        /// <summary>The id the trading vendor's PlaceOrder compares.</summary>
+        public override string Id => WooXStrings.StopLimitOrderType();
+
         /// <summary>
         /// Same settings as the limit order type: post-only for Crypto, reduce-only for Futures,
         /// then hidden and comment.
@@ -204,6 +214,9 @@ namespace WooXConnector
 
         }
 
+        /// <summary>The id the trading vendor's PlaceOrder compares.</summary>
+        public override string Id => WooXStrings.StopOrderType();
+
         /// <summary>
         /// Stop orders get only reduce-only for Futures symbols, plus a comment. There is no
         /// post-only or hidden option.
@@ -228,6 +241,9 @@ namespace WooXConnector
         {
 
         }
+
+        /// <summary>The id the trading vendor's PlaceOrder compares.</summary>
+        public override string Id => WooXStrings.TrailingStopOrderType();
 
         /// <summary>
         /// Trailing stops add a trigger price and reduce-only for every symbol type, not only for

@@ -11,6 +11,7 @@ using WooXVendor.Common;
 using WooXVendor.Models;
 using WooXVendor.Models.Private;
 using WooXVendor.API.Models;
+using WooXConnector;
 
 namespace WooXVendor
 {
@@ -489,6 +490,15 @@ namespace WooXVendor
                 }
             };
         }
+
+        /// <summary>The part's order types (WooXConnector/WooXTypes.cs), with the ids PlaceOrder compares.</summary>
+        public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType> {
+            new WooXMarketOrderType(TimeInForce.GTC),
+            new WooXLimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+            new WooXStopOrderType(TimeInForce.GTC),
+            new WooXStopLimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+            new WooXTrailingStopOrderType(TimeInForce.GTC)
+        };
 
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
         {

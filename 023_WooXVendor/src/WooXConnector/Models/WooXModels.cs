@@ -6,7 +6,7 @@ namespace WooXConnector.Models
     /// Holding entry read with snake_case JSON names such as outstanding_holding. WooXBalanceItem
     /// reads the same kind of data under camelCase names such as markPx.
     /// </summary>
-    internal class WooXHoldingItem : WooXConnector.WooXModelBase
+    internal class WooXHoldingItem : global::WooXVendor.API.Core.WooXModelBase
     {
         [JsonProperty("token")]
         public string Token
@@ -191,7 +191,7 @@ namespace WooXConnector.Models
     /// they stay null unless the response has fields with the same names or the caller fills them
     /// in.
     /// </summary>
-    internal class WooXBalanceItem : WooXConnector.WooXModelBase
+    internal class WooXBalanceItem : global::WooXVendor.API.Core.WooXModelBase
     {
         [JsonProperty("holding")]
         public double? Holding
