@@ -4,8 +4,9 @@
 // the timestamp, with the key's secret); the stream authenticates the same way (of '|' and the timestamp) and pushes
 // the subscribed topics. The server keeps one account's balances: a resting order reserves what it may spend, a fill
 // (a market order at once, a resting one when the test fills it) moves the balances (spot) or the position and margin
-// (perpetuals), takes the taker fee, is recorded as a trade and reported on the stream (executionreport, balance,
-// position); a cancel releases the reserve. The paths are the vendor's own (markers), given in WooXProtocol.
+// (perpetuals), takes the taker fee, is recorded as a trade (the trade history's rows in the exchange's snake-case keys)
+// and reported on the stream (executionreport, balance, position); a cancel releases the reserve. The paths are the
+// vendor's own (markers), given in WooXProtocol.
 using System.Globalization;
 using System.Net;
 using System.Text.Json.Nodes;
@@ -156,7 +157,7 @@ public partial class WooXServer
                     return Page(InRange(list.Select(OrderJson), query), query);
                 }
                 case "GET" when path == p.TradesPath:
-                    return Page(InRange(executions.Select(e => (JsonObject)e.DeepClone()), query), query);
+                    return Page(InRange(executions.Select(e => (JsonObject)e.DeepClone()), query, r => (long)Math.Round((double)r["executed_timestamp"] * 1000)), query);
                 case "POST" when path == p.OrderPath || path == p.AlgoOrderPath:
                     return Place(body, path == p.AlgoOrderPath);
                 case "DELETE" when path == p.OrderPath || path == p.AlgoOrderPath:
@@ -193,7 +194,8 @@ public partial class WooXServer
     private HttpResponseData Place(JsonObject body, bool algo)
     {
         var symbol = (string)body["symbol"];
-        var side = (string)body["side"];
+        // a positional TP/SL names its sides on its legs only
+        var side = (string)body["side"] ?? (algo ? (string)body["childOrders"]?.AsArray().FirstOrDefault()?["side"] : null);
         var type = (string)body["type"] ?? "LIMIT";
         var quantity = (double?)body["quantity"] ?? 0;
         var price = (double?)body["price"] ?? 0;
@@ -210,12 +212,13 @@ public partial class WooXServer
         };
         if (algo)
         {
-            // an algo order rests until it is cancelled (its trigger is not watched here); a positional TP/SL keeps its legs as children
+            // an algo order rests until it is cancelled (its trigger is not watched here); a positional TP/SL keeps its legs as
+            // children, which close the position
             foreach (var child in body["childOrders"]?.AsArray() ?? new JsonArray())
                 order.Children.Add(new ServerOrder
                 {
                     Id = (nextId++).ToString(CultureInfo.InvariantCulture), RootId = order.Id, Symbol = symbol, Side = (string)child["side"],
-                    Type = (string)child["type"], AlgoType = (string)child["algoType"], TriggerPrice = (double?)child["triggerPrice"] ?? 0,
+                    Type = (string)child["type"] ?? "CLOSE_POSITION", AlgoType = (string)child["algoType"], TriggerPrice = (double?)child["triggerPrice"] ?? 0,
                     ReduceOnly = true, Status = "NEW", Time = order.Time, Tag = order.Tag
                 });
             orders[order.Id] = order;
@@ -331,11 +334,12 @@ public partial class WooXServer
         report["executedQuantity"] = order.Quantity;
         report["fee"] = fee;
         report["feeAsset"] = quoteAsset;
+        // a trade history row in the exchange's keys (its time in Unix seconds with their fraction)
         executions.Add(new JsonObject
         {
-            ["id"] = (string)report["tradeId"], ["symbol"] = order.Symbol, ["orderId"] = order.Id, ["type"] = order.Type, ["side"] = order.Side,
-            ["executedPrice"] = price, ["executedQuantity"] = order.Quantity, ["orderTag"] = order.Tag, ["fee"] = fee, ["feeAsset"] = quoteAsset,
-            ["timestamp"] = order.Time
+            ["id"] = (string)report["tradeId"], ["symbol"] = order.Symbol, ["order_id"] = order.Id, ["side"] = order.Side,
+            ["executed_price"] = price, ["executed_quantity"] = order.Quantity, ["order_tag"] = order.Tag, ["fee"] = fee, ["fee_asset"] = quoteAsset,
+            ["executed_timestamp"] = order.Time / 1000.0
         });
         PushPrivate("executionreport", report);
         PushBalances();
@@ -377,11 +381,12 @@ public partial class WooXServer
         };
     }
 
-    private IEnumerable<JsonNode> InRange(IEnumerable<JsonObject> rows, IReadOnlyDictionary<string, string> query)
+    private IEnumerable<JsonNode> InRange(IEnumerable<JsonObject> rows, IReadOnlyDictionary<string, string> query, Func<JsonObject, long> time = null)
     {
+        time ??= r => (long)r["timestamp"];
         var start = long.Parse(query.GetValueOrDefault(protocol.StartTimeParam) ?? "0", CultureInfo.InvariantCulture);
         var end = long.Parse(query.GetValueOrDefault(protocol.EndTimeParam) ?? long.MaxValue.ToString(CultureInfo.InvariantCulture), CultureInfo.InvariantCulture);
-        return rows.Where(r => (long)r["timestamp"] >= start && (long)r["timestamp"] <= end).OrderBy(r => (long)r["timestamp"]);
+        return rows.Where(r => time(r) >= start && time(r) <= end).OrderBy(time);
     }
 
     private HttpResponseData Page(IEnumerable<JsonNode> rows, IReadOnlyDictionary<string, string> query) => Page(rows.ToList(), query);

@@ -83,8 +83,15 @@ namespace WooXVendor
         internal WooXAlgoOrderItem[] GetOpenAlgoOrders(CancellationToken token, out string error)
             => this.Send<WooXRestResponse<WooXAlgoOrderItem[]>>(HttpMethod.Get, StringTable.AlgoOrdersPath(), Query((StringTable.StatusParam(), WooXOrderStatus.Incomplete.GetEnumMember())), token, out error)?.Result ?? Array.Empty<WooXAlgoOrderItem>();
 
+        /// <summary>Sends the order under the exchange's keys (unset members are not sent).</summary>
         internal WooXOrderResponse PlaceOrder(WooXOrderRequest request, CancellationToken token)
-            => this.Send<WooXOrderResponse>(HttpMethod.Post, request.IsAlgoOrder ? StringTable.AlgoOrderPath() : StringTable.OrderPath(), request, token, out _);
+            => this.Send<WooXOrderResponse>(HttpMethod.Post, request.IsAlgoOrdersRequest ? StringTable.AlgoOrderPath() : StringTable.OrderPath(), new
+            {
+                symbol = request.Symbol, side = request.Side, type = request.Type, algoType = request.AlgoType, price = request.Price,
+                triggerPrice = request.TriggerPrice, quantity = request.OrderQuantity, amount = request.OrderAmount, reduceOnly = request.ReduceOnly,
+                visibleQuantity = request.VisibleQuantity, orderTag = request.OrderTag, positionSide = request.PositionMode,
+                callbackValue = request.CallbackValue, activatedPrice = request.ActivatedPrice, childOrders = request.ChildOrders
+            }, token, out _);
 
         internal WooXResponseData CancelOrder(WooXCancelOrderRequest request, CancellationToken token)
             => this.Send<WooXResponseData>(HttpMethod.Delete, request.IsAlgoOrderRequest ? StringTable.AlgoOrderPath() : StringTable.OrderPath(),
@@ -98,8 +105,8 @@ namespace WooXVendor
 
         // ---- history ----
 
-        internal WooXTradeItem[] GetTradesHistory(DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error)
-            => this.LoadHistory<WooXTradeItem>(StringTable.TradesPath(), from, to, progress, token, out error);
+        internal WooXTrade[] GetTradesHistory(DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error)
+            => this.LoadHistory<WooXTrade>(StringTable.TradesPath(), from, to, progress, token, out error);
 
         internal WooXOrder[] GetOrdersHistory(DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error)
             => this.LoadHistory<WooXOrder>(StringTable.OrdersPath(), from, to, progress, token, out error);
@@ -111,8 +118,8 @@ namespace WooXVendor
             => this.LoadHistory<global::WooXVendor.API.Core.WooXAssetHistoryItem>(StringTable.AssetHistoryPath(), from, to, null, token, out error,
                 (StringTable.TokenParam(), balanceToken), (StringTable.TypeParam(), type.GetEnumMember()), (StringTable.TokenSideParam(), tokenSide.GetEnumMember()), (StringTable.StatusParam(), status.GetEnumMember()));
 
-        internal WooXInternalTransfer[] GetInternalTransfers(DateTime from, DateTime to, CancellationToken token, out string error)
-            => this.LoadHistory<WooXInternalTransfer>(StringTable.TransfersPath(), from, to, null, token, out error);
+        internal WooXTransfer[] GetInternalTransfers(DateTime from, DateTime to, CancellationToken token, out string error)
+            => this.LoadHistory<WooXTransfer>(StringTable.TransfersPath(), from, to, null, token, out error);
 
         /// <summary>The rows of [from, to], page by page, until a page comes short; progress is the share of the total loaded.</summary>
         private T[] LoadHistory<T>(string path, DateTime from, DateTime to, Action<WooXProgress> progress, CancellationToken token, out string error, params (string, string)[] filters)

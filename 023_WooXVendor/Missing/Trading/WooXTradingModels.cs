@@ -83,24 +83,6 @@ namespace WooXVendor.API
         public string FeeAsset { get; set; }
     }
 
-    /// <summary>A row of the account's trade history.</summary>
-    internal class WooXTradeItem : IWooXExecution
-    {
-        [JsonProperty("id")]
-        public string TradeId { get; set; }
-        public string Symbol { get; set; }
-        public string OrderId { get; set; }
-        public WooXOrderType? Type { get; set; }
-        public WooXSide? Side { get; set; }
-        public double? ExecutedPrice { get; set; }
-        public double? ExecutedQuantity { get; set; }
-        public string OrderTag { get; set; }
-        public double? Fee { get; set; }
-        public string FeeAsset { get; set; }
-        public long? Timestamp { get; set; }
-        public DateTime? Time => Timestamp.HasValue ? TimeConverter.FromTimestamp(Timestamp) : null;
-    }
-
     /// <summary>The account (WooXAccountInfo's settings and fee rates, the account id and alias).</summary>
     internal class WooXAccount : global::WooXVendor.API.Models.WooXAccountInfo
     {
@@ -141,23 +123,6 @@ namespace WooXVendor.API
         [JsonProperty("close")]
         public double? ClosePrice { get; set; }
         public double? MarkPrice { get; set; }
-    }
-
-    /// <summary>A row of the internal transfers report.</summary>
-    internal class WooXInternalTransfer
-    {
-        public string Id { get; set; }
-        public string Token { get; set; }
-        public string Status { get; set; }
-        public double? Amount { get; set; }
-        public string FromAppId { get; set; }
-        public string ToAppId { get; set; }
-        public string FromUser { get; set; }
-        public string ToUser { get; set; }
-        public long? CreatedTimestamp { get; set; }
-        public long? UpdatedTimestamp { get; set; }
-        public DateTime? CreatedTime => CreatedTimestamp.HasValue ? TimeConverter.FromTimestamp(CreatedTimestamp) : null;
-        public DateTime? UpdatedTime => UpdatedTimestamp.HasValue ? TimeConverter.FromTimestamp(UpdatedTimestamp) : null;
     }
 
     /// <summary>How far a paged history load is (0..100).</summary>

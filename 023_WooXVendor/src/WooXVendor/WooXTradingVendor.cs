@@ -738,7 +738,7 @@ namespace WooXVendor
                 Side = WooXHelper.ToWooXSide(r.Side),
                 TriggerPrice = r.TriggerPrice.IsNanOrDefault() ? r.Price : r.TriggerPrice
             }).ToArray();
-            var request = WooXOrderRequest.CreatePositionalTpSl(symbol, childOrders);
+            var request = WooXOrderRequest.CreatePositionalSlTp(symbol, childOrders);
             // In hedge mode the position side comes from the first leg's side, inverted when the
             // request is reduce-only.
             if (wooXAccount.PositionMode == WooXAccountPositionMode.Hedge)
@@ -1852,12 +1852,13 @@ namespace WooXVendor
                 return false;
             }
 
-            if (!execution.Type.HasValue)
+            // A trade history row (WooXTrade) has no order type of its own: it is kept without one.
+            if (!execution.Type.HasValue && execution is not WooXTrade)
             {
                 return false;
             }
 
-            string orderTypeId = execution is WooXAlgoOrderItem algoOrder ? WooXHelper.GetOrderTypeId(algoOrder) : WooXHelper.GetOrderTypeId(execution.Type);
+            string orderTypeId = execution is WooXAlgoOrderItem algoOrder ? WooXHelper.GetOrderTypeId(algoOrder) : execution.Type.HasValue ? WooXHelper.GetOrderTypeId(execution.Type) : null;
 
             trade = new MessageTrade {
                 AccountId = wooXAccount.Id,

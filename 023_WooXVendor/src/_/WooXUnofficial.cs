@@ -25,7 +25,9 @@ namespace 냭
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Utils;
 
+    using WooXVendor;
     using WooXVendor.API;
+    using WooXVendor.Models.Private;
 
     /// <summary>
     /// A single shape for every new-order kind. The factory that is used decides which of the

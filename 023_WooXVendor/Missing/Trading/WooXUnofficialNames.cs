@@ -1,0 +1,41 @@
+// The names the part's request and history classes (src/_/WooXUnofficial.cs, namespace 냭) stand under: the trading
+// vendor names them WooXOrderRequest, WooXChildOrderRequest and WooXCancelOrderRequest; their hidden types are the
+// part's symbol info (냭넌: WooXSymbol) and execution (냭납: IWooXExecution, the trade row being one).
+global using WooXOrderRequest = 냭.WooXPlaceOrderRequest;
+global using WooXChildOrderRequest = 냭.WooXChildOrder;
+global using WooXCancelOrderRequest = 냭.WooXCancelOrderRequest;
+global using WooXTrade = 냭.WooXTrade;
+global using WooXTransfer = 냭.WooXTransfer;
+global using 냭넌 = WooXVendor.WooXSymbol;
+global using 냭납 = WooXVendor.API.IWooXExecution;
+
+namespace 냭
+{
+    /// <summary>How a stop order executes once triggered (WooXPlaceOrderRequest's stop factories set it; it is not sent).</summary>
+    internal enum WooXOrderCombinationType
+    {
+        StopMarket,
+        StopLimit
+    }
+
+    /// <summary>
+    /// The stream answer's shape under its request id (WooXWebSocketResponse&lt;T&gt;); nothing in the build reads it
+    /// (the connector's stream requests are answered as WooXWsResponse&lt;T&gt;).
+    /// </summary>
+    internal class 냭날<T>
+    {
+    }
+}
+
+// Namespaces src/_/WooXUnofficial.cs imports and no file fills (it calls no type of them).
+namespace Utils.Common.Logging { }
+namespace Utils.Common.Storage { }
+
+namespace 낤
+{
+    /// <summary>The exchange's fractional timestamps (Unix seconds with their fraction) as UTC times.</summary>
+    internal static class 낤낓
+    {
+        internal static System.DateTime? 낿(double? timestamp) => WooXVendor.TimeConverter.FromTimestamp(timestamp);
+    }
+}
