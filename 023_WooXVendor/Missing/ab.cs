@@ -10,6 +10,7 @@ namespace a
         internal static string 낵() => "{낵}";
         internal static string 냇() => "{냇}";
         internal static string 냘() => "{냘}";
+        internal static string 냚() => "{냚}";
         internal static string 냟() => "{냟}";
         internal static string 냧() => "{냧}";
         internal static string 냪() => "{냪}";

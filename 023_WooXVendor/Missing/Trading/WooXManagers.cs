@@ -2,23 +2,20 @@ using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Threading;
-using System.Threading.Tasks;
 
 namespace WooXVendor.API
 {
     /// <summary>
-    /// The account's token balances, read on Initialize and again on Refresh (the private stream's balance message) and
-    /// every RefreshPeriod once started; the subscribers get each balance that came new or changed.
+    /// The account's token balances, read on Initialize and then by the part's periodic worker (at once on Start, then
+    /// every interval, and on Refresh: the private stream's balance message); the subscribers get each balance that
+    /// came new or changed.
     /// </summary>
-    internal class WooXBalancesManager : IDisposable
+    internal class WooXBalancesManager : WooXPeriodicWorker
     {
-        internal static TimeSpan RefreshPeriod = TimeSpan.FromSeconds(30);
-
         private readonly WooXApiClient apiClient;
         private readonly ConcurrentDictionary<string, WooXBalance> balances = new();
         private readonly object refreshLock = new();
         private Action<WooXBalance> changed;
-        private Timer timer;
 
         public WooXBalancesManager(WooXApiClient apiClient) => this.apiClient = apiClient;
 
@@ -26,18 +23,18 @@ namespace WooXVendor.API
 
         public void Initialize(CancellationToken token, out string error) => this.Load(token, out error);
 
-        public void Start() => this.timer ??= new Timer(_ => this.Refresh(), null, RefreshPeriod, RefreshPeriod);
-
         /// <summary>Reads the balances again (in the background).</summary>
-        public void Refresh() => Task.Run(() =>
-        {
-            using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30));
-            this.Load(cts.Token, out _);
-        });
+        public void Refresh() => this.RequestRun();
 
         public void Subscribe(Action<WooXBalance> handler) => this.changed += handler;
 
         public void Unsubscribe(Action<WooXBalance> handler) => this.changed -= handler;
+
+        protected override void Execute()
+        {
+            using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30));
+            this.Load(cts.Token, out _);
+        }
 
         private void Load(CancellationToken token, out string error)
         {
@@ -58,46 +55,41 @@ namespace WooXVendor.API
             }
         }
 
-        public void Dispose()
+        public override void Dispose()
         {
-            this.timer?.Dispose();
-            this.timer = null;
+            base.Dispose();
             this.changed = null;
         }
     }
 
     /// <summary>
-    /// The account's settings (modes, leverages, fee rates), read again on Refresh (after the user changed a setting)
-    /// and every RefreshPeriod once started; the subscribers get the account read.
+    /// The account's settings (modes, leverages, fee rates), read by the part's periodic worker (at once on Start, then
+    /// every interval, and on Refresh: after the user changed a setting); the subscribers get the account read.
     /// </summary>
-    internal class WooXAccountManager : IDisposable
+    internal class WooXAccountManager : WooXPeriodicWorker
     {
-        internal static TimeSpan RefreshPeriod = TimeSpan.FromSeconds(60);
-
         private readonly WooXApiClient apiClient;
         private Action<WooXAccount> updated;
-        private Timer timer;
 
         public WooXAccountManager(WooXApiClient apiClient) => this.apiClient = apiClient;
 
-        public void Start() => this.timer ??= new Timer(_ => this.Refresh(), null, RefreshPeriod, RefreshPeriod);
-
-        public void Refresh() => Task.Run(() =>
-        {
-            using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30));
-            var account = this.apiClient.GetAccountInfo(cts.Token, out string error);
-            if (string.IsNullOrEmpty(error) && account != null)
-                this.updated?.Invoke(account);
-        });
+        public void Refresh() => this.RequestRun();
 
         public void Subscribe(Action<WooXAccount> handler) => this.updated += handler;
 
         public void Unsubscribe(Action<WooXAccount> handler) => this.updated -= handler;
 
-        public void Dispose()
+        protected override void Execute()
         {
-            this.timer?.Dispose();
-            this.timer = null;
+            using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30));
+            var account = this.apiClient.GetAccountInfo(cts.Token, out string error);
+            if (string.IsNullOrEmpty(error) && account != null)
+                this.updated?.Invoke(account);
+        }
+
+        public override void Dispose()
+        {
+            base.Dispose();
             this.updated = null;
         }
     }

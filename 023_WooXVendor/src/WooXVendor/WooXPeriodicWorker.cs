@@ -55,14 +55,14 @@ internal abstract class WooXPeriodicWorker : IDisposable
         }
         catch (Exception ex)
         {
-            Core.Instance.Loggers.Log(ex, a.ab.냚(), LoggingLevel.Error, a.ab.낒());
+            TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(ex, a.ab.냚(), LoggingLevel.Error, a.ab.낒());
         }
         finally
         {
             // Clearing isRequested and stamping lastRunTime here also happens after an exception.
             isRunning = false;
             isRequested = false;
-            lastRunTime = Core.Instance.TimeUtils.DateTimeUtcNow;
+            lastRunTime = TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow;
         }
     }
 
@@ -85,7 +85,7 @@ internal abstract class WooXPeriodicWorker : IDisposable
     {
         if (!isRequested || isRunning)
         {
-            return Core.Instance.TimeUtils.DateTimeUtcNow.Ticks - lastRunTime.Ticks > interval.Ticks;
+            return TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow.Ticks - lastRunTime.Ticks > interval.Ticks;
         }
         return true;
     }

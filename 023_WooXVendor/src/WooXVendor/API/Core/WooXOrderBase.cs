@@ -1,5 +1,6 @@
 using Newtonsoft.Json;
 using WooXVendor.API;
+using WooXVendor.Models.Private;
 namespace WooXVendor.API.Core
 {
   /// <summary>

@@ -1,6 +1,7 @@
 using Newtonsoft.Json;
 using System.Collections.Generic;
 using WooXVendor.API;
+using WooXVendor.Models.Private;
 using WooXVendor.API.Models;
 namespace WooXVendor.API.Models
 {
