@@ -54,7 +54,10 @@ namespace WooXVendor
             if (balances == null)
                 return Array.Empty<WooXBalance>();
             foreach (var pair in balances)
+            {
                 pair.Value.Token = pair.Key;
+                pair.Value.AvailableBalance = pair.Value.Holding.HasValue ? pair.Value.Holding - (pair.Value.Frozen ?? 0) : null;
+            }
             return balances.Values.ToArray();
         }
 

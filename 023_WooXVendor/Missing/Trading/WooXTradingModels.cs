@@ -1,3 +1,8 @@
+// The trading side's balance and balance message are the part's models: a token's balance is WooXConnector's
+// WooXBalanceItem (the client fills in its token and available balance, the vendor its value in USD), the private
+// stream's balance message is the balances reply WooXBalances (it only makes the balances be read again).
+global using WooXBalance = WooXConnector.Models.WooXBalanceItem;
+global using WooXBalanceUpdate = WooXVendor.Models.WooXBalances;
 using System;
 using Newtonsoft.Json;
 using WooXVendor.Models.Private;
@@ -86,24 +91,6 @@ namespace WooXVendor.API
     /// <summary>The account (WooXAccountInfo's settings and fee rates, the account id and alias).</summary>
     internal class WooXAccount : global::WooXVendor.API.Models.WooXAccountInfo
     {
-    }
-
-    /// <summary>A token's balance; TotalInUSD is filled by the vendor from its cross rates.</summary>
-    internal class WooXBalance
-    {
-        public string Token { get; set; }
-        public double? Holding { get; set; }
-        public double? Frozen { get; set; }
-        public double? AvailableBalance => Holding.HasValue ? Holding - (Frozen ?? 0) : null;
-        [JsonIgnore]
-        public double? TotalInUSD { get; set; }
-    }
-
-    /// <summary>The private stream's balance message (it only makes the balances be read again).</summary>
-    internal class WooXBalanceUpdate
-    {
-        [JsonProperty("balances")]
-        public System.Collections.Generic.IDictionary<string, WooXBalance> Balances { get; set; }
     }
 
     /// <summary>A position of the private stream.</summary>
