@@ -1,42 +1,16 @@
+// The common part of the exchange's REST answers (success, code, message, the formatted error) is the part's
+// ClientResultData: WooXConnector.SendRequest and the trading client set its Message for a request that failed on the way.
+global using WooXResponseBase = Unbroken.WooXVendor.ClientResultData;
+global using WooXResponseData = Unbroken.WooXVendor.ClientResultData;
 using System.Collections.Generic;
 using Newtonsoft.Json;
 using WooXVendor.Common;
 
 namespace WooXVendor
 {
-    /// <summary>
-    /// The common part of the exchange's REST answers: success, its code and message. A failed request (caught in
-    /// WooXConnector.SendRequest) sets Message; FormattedError is null for a successful answer.
-    /// </summary>
-    internal class WooXResponseBase
+    /// <summary>A REST answer carrying its result (the part's reply shape: under data, or rows, holding, application).</summary>
+    internal class WooXRestResponse<T> : Unbroken.WooXVendor.ClientGetOrderBaseData<T>
     {
-        [JsonProperty("success")]
-        public bool Success { get; set; }
-
-        [JsonProperty("code")]
-        public int? Code { get; set; }
-
-        [JsonProperty("message")]
-        public string Message { get; set; }
-
-        public string FormattedError
-        {
-            get
-            {
-                if (this.Success)
-                    return null;
-                if (this.Code.HasValue)
-                    return $"[{this.Code.Value}] {this.Message}";
-                return this.Message;
-            }
-        }
-    }
-
-    /// <summary>A REST answer carrying its result under data.</summary>
-    internal class WooXRestResponse<T> : WooXResponseBase
-    {
-        [JsonProperty("data")]
-        public T Result { get; set; }
     }
 
     /// <summary>A request sent over the stream (the adapter waits for the answer carrying its id).</summary>

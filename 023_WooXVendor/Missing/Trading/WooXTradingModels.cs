@@ -120,12 +120,6 @@ namespace WooXVendor.API
         public float ProgressPercent { get; }
     }
 
-    /// <summary>An answer with no data of interest: whether it succeeded and why not.</summary>
-    internal class WooXResponseData : WooXResponseBase
-    {
-        public bool IsSuccess => this.Success;
-    }
-
     /// <summary>The answer to a placed order: the new order's id.</summary>
     internal class WooXOrderResponse : WooXResponseData
     {
