@@ -13,23 +13,18 @@ namespace WooXVendor.API
     // bind other keys and lack these members). Keys are the members' names (matched without regard to case); times
     // are Unix milliseconds.
 
-    /// <summary>What regular orders, stream execution reports and algo orders share.</summary>
-    internal abstract class WooXOrderBase
+    /// <summary>
+    /// What regular orders, stream execution reports and algo orders share: the part's order base (API/Core, symbol,
+    /// type, side, price, quantity, position side, status, visible quantity) with the ids, fills, tag and time.
+    /// </summary>
+    internal abstract class WooXOrderBase : Core.WooXOrderBase
     {
-        public string Symbol { get; set; }
         public string OrderId { get; set; }
-        public WooXOrderType? Type { get; set; }
-        public WooXSide? Side { get; set; }
-        public double? Price { get; set; }
-        public double? Quantity { get; set; }
         public double? AveragePrice { get; set; }
         public double? Executed { get; set; }
-        public virtual WooXOrderStatus? Status { get; set; }
         public string OrderTag { get; set; }
         [JsonProperty("reduceOnly")]
         public bool IsReduceOnly { get; set; }
-        public double? Visible { get; set; }
-        public WooXPositionSide? PositionSide { get; set; }
         public long? Timestamp { get; set; }
         public DateTime? Time => Timestamp.HasValue ? TimeConverter.FromTimestamp(Timestamp) : null;
     }
