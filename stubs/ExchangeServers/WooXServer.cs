@@ -27,6 +27,8 @@ public sealed partial class WooXProtocol
     public string SizeParam { get; init; }
 
     public string IdKey { get; init; }
+    /// <summary>The key a request (the order book's) carries its id under, where not IdKey; the answer carries it under IdKey.</summary>
+    public string RequestIdKey { get; init; }
     public string DataKey { get; init; }
     public string TimestampKey { get; init; }
     public string SubscribeEvent { get; init; }
@@ -241,7 +243,7 @@ public partial class WooXServer : LocalServer
         {
             var parameters = message["params"]!.AsObject();
             var symbol = (string)parameters[protocol.SymbolParam];
-            var reply = new JsonObject { [protocol.IdKey] = message[protocol.IdKey]?.DeepClone(), ["event"] = protocol.ReplyEvent };
+            var reply = new JsonObject { [protocol.IdKey] = message[protocol.RequestIdKey ?? protocol.IdKey]?.DeepClone(), ["event"] = protocol.ReplyEvent };
             lock (locker)
             {
                 if ((string)parameters[protocol.TypeParam] == protocol.OrderBookRequestType && symbol != null && books.TryGetValue(symbol, out var book))

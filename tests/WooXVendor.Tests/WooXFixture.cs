@@ -31,6 +31,8 @@ public sealed class WooXFixture : IDisposable
         PageParam = StringTable.PageParam(),
         SizeParam = StringTable.SizeParam(),
         IdKey = Constants.S30,
+        // the part's stream request (WooXWebSocketRequest) names its id "id"; the adapter reads the answer's under IdKey
+        RequestIdKey = "id",
         DataKey = Constants.S31,
         TimestampKey = Constants.S16,
         SubscribeEvent = Constants.S28,

@@ -18,12 +18,22 @@ namespace 냭
         StopLimit
     }
 
-    /// <summary>
-    /// The stream answer's shape under its request id (WooXWebSocketResponse&lt;T&gt;); nothing in the build reads it
-    /// (the connector's stream requests are answered as WooXWsResponse&lt;T&gt;).
-    /// </summary>
+    /// <summary>The stream answer's shape (WooXWebSocketResponse&lt;T&gt; adds its request id): its result under the stream's data key.</summary>
     internal class 냭날<T>
     {
+        [Newtonsoft.Json.JsonProperty("event")]
+        public string Event { get; set; }
+
+        [Newtonsoft.Json.JsonProperty("success")]
+        public bool Success { get; set; }
+
+        [Newtonsoft.Json.JsonProperty("errorMsg")]
+        public string ErrorMessage { get; set; }
+
+        [Newtonsoft.Json.JsonProperty(WooXVendor.Common.Constants.S31)]
+        public T Result { get; set; }
+
+        public string FormattedError => this.Success ? null : (this.ErrorMessage ?? this.Event);
     }
 }
 
