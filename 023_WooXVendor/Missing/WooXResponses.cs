@@ -4,6 +4,8 @@ global using WooXResponseBase = Unbroken.WooXVendor.ClientResultData;
 global using WooXResponseData = Unbroken.WooXVendor.ClientResultData;
 // A request sent over the stream (the adapter waits for the answer carrying its id) is the part's WooXWebSocketRequest.
 global using WooXWsRequest = 냭.WooXWebSocketRequest;
+// A token of the exchange's assets list (WooXConnector.GetAssets) is the part's ClientGetAssetsData.
+global using WooXAsset = Unbroken.WooXVendor.ClientGetAssetsData;
 
 namespace WooXVendor
 {

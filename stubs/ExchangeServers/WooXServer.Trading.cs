@@ -147,7 +147,7 @@ public partial class WooXServer
                 case "GET" when path == p.PositionsPath:
                     return Ok(new JsonArray(positions.Where(x => x.Value.Holding != 0).Select(x => (JsonNode)PositionJson(x.Key)).ToArray()));
                 case "GET" when path == p.TickersPath:
-                    return Ok(new JsonArray(prices.Select(x => (JsonNode)new JsonObject { ["symbol"] = x.Key, ["close"] = x.Value, ["markPrice"] = x.Value }).ToArray()));
+                    return Ok(new JsonArray(prices.Select(x => (JsonNode)new JsonObject { ["symbol"] = x.Key, ["24h_close"] = x.Value, ["mark_price"] = x.Value }).ToArray()));
                 case "GET" when path == p.OrdersPath || path == p.AlgoOrdersPath:
                 {
                     var algo = path == p.AlgoOrdersPath;

@@ -3,6 +3,8 @@
 // stream's balance message is the balances reply WooXBalances (it only makes the balances be read again).
 global using WooXBalance = WooXConnector.Models.WooXBalanceItem;
 global using WooXBalanceUpdate = WooXVendor.Models.WooXBalances;
+// A symbol's ticker (close and mark price: the vendor's cross rates and position mark prices) is the part's WooXTicker.
+global using WooXTickerInfo = WooXVendor.Models.WooXTicker;
 using System;
 using Newtonsoft.Json;
 using WooXVendor.Models.Private;
@@ -96,15 +98,6 @@ namespace WooXVendor.API
     /// <summary>A token of the exchange's token list (the public assets list).</summary>
     internal class WooXTokenInfo : WooXAsset
     {
-    }
-
-    /// <summary>A symbol's ticker: close and mark price (the vendor's cross rates and position mark prices).</summary>
-    internal class WooXTickerInfo
-    {
-        public string Symbol { get; set; }
-        [JsonProperty("close")]
-        public double? ClosePrice { get; set; }
-        public double? MarkPrice { get; set; }
     }
 
     /// <summary>How far a paged history load is (0..100).</summary>
