@@ -1000,6 +1000,10 @@ Public Enum MessageType
     MsgDisconnectNotice = Disconnecting
     MsgConnectionSettings = ConnectionSettings
     MsgCompressed = Compressed
+    ' The heartbeats LMESourceSocketConnection sends in its heartbeat envelope: the connection
+    ' timer's MsgHeartbeat and the feed's own MsgLMESourceHeartbeat (which it also receives).
+    TimerHeartbeat = Heartbeat
+    ConnectionHeartbeat = LMESourceHeartbeat
     Account = 20000
     AccountPosition = AccountPosition2
     AccountSummary = 20001

@@ -49,6 +49,47 @@ Namespace T4.Connections
             End Try
         End Function
 
+        ''' <summary>
+        ''' Receive side. A sequenced unit is an 8-byte header (UInt16 length with the header, count,
+        ''' unit, UInt32 sequence), then count messages, each a length byte (itself and the type
+        ''' included), a type byte and its body, as MsgCFEPITCHSpinOutgoingMessage writes them. Each
+        ''' is handed on as the message its type code names (CFEPITCH).
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                If Me.moReadStream.Position + 8 > Me.moReadStream.Length Then Return False
+                Dim llStart As Long = Me.moReadStream.Position
+                Dim loReader As New IO.BinaryReader(Me.moReadStream)
+                Dim liUnitLength As Integer = loReader.ReadUInt16()
+                If llStart + liUnitLength > Me.moReadStream.Length Then
+                    Me.moReadStream.Position = llStart
+                    Return False
+                End If
+                Dim liCount As Integer = loReader.ReadByte()
+                loReader.ReadByte() 'unit
+                loReader.ReadUInt32() 'sequence
+
+                For liMsg As Integer = 1 To liCount
+                    Dim liLength As Integer = loReader.ReadByte()
+                    Dim liTypeCode As Integer = loReader.ReadByte()
+                    Dim lbData() As Byte = loReader.ReadBytes(liLength - 2)
+                    Dim lenMsgType As MessageType? = CFEPITCH.GetMessageTypeFromPITCHMessageTypeCode(liTypeCode)
+                    If lenMsgType.HasValue Then
+                        Me.ProcessMessage(CShort(lenMsgType.Value), 0, lbData)
+                    Else
+                        Tracing.ErrorTrace("CFEPITCHSpinSocketConnection.ProcessBufferImp(), [{0}], Unrecognised PITCH message type {1}", Me.GetDescription, liTypeCode)
+                    End If
+                Next
+
+                Me.moReadStream.Position = llStart + liUnitLength
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("CFEPITCHSpinSocketConnection.ProcessBufferImp()", "Error", ex)
+                Return False
+            End Try
+        End Function
+
+
     End Class
 
 #End Region

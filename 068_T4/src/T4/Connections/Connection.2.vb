@@ -435,10 +435,8 @@ Namespace T4.Connections
           loConSvr = New SocketConnectionSvr(poConSvr)
         Case UCase("SocketConnectionRawSvr")
           loConSvr = New SocketConnectionRawSvr(poConSvr)
-#If EXCHANGE_GATEWAYS Then ' left out of the build with FIXSSLConnection
         Case UCase("FIXSSLConnectionSvr")
           loConSvr = New FIXSSLConnectionSvr(poConSvr)
-#End If
         Case UCase("SSLConnectionSvr")
           loConSvr = New SSLConnectionSvr(poConSvr)
         Case UCase("SSLConnectionRawSvr")

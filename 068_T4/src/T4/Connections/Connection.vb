@@ -238,7 +238,6 @@ Namespace T4.Connections
                     Case UCase("SSLConnectionRaw")
                         oConnection = New SSLConnectionRaw(poConfig, pbUseReceiveQueue)
 
-#If EXCHANGE_GATEWAYS Then ' exchange-gateway connections: their receive parsers are absent from the part (left out of the build)
                     Case UCase("FIXSocketConnection")
                         oConnection = New FIXSocketConnection(poConfig, pbUseReceiveQueue)
 
@@ -271,7 +270,6 @@ Namespace T4.Connections
 
                     Case UCase("CFEPITCHSpinSocketConnection")
                         oConnection = New CFEPITCHSpinSocketConnection(poConfig, pbUseReceiveQueue)
-#End If
 
                     ' An unrecognised type is only logged. No exception is thrown and oConnection
                     ' stays Nothing.

@@ -97,6 +97,36 @@ Namespace T4.Connections
             End If
 
         End Function
+
+        ''' <summary>
+        ''' Receive side. A message from the exchange has the 8-byte header UInt32 length (header
+        ''' included), UInt16 template id and 2 bytes padding, then the body the template's message
+        ''' parses (EurexETI.GetMessageTypeForTemplate). The body layout follows ETIVersion: message
+        ''' versions are numbered 1 and 2, then by release times ten (5 gives 50).
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                If Me.moReadStream.Position + 8 > Me.moReadStream.Length Then Return False
+                Dim llStart As Long = Me.moReadStream.Position
+                Dim lbinReader As New BinaryReader(Me.moReadStream)
+                Dim liLength As Long = lbinReader.ReadUInt32()
+                If llStart + liLength > Me.moReadStream.Length Then
+                    Me.moReadStream.Position = llStart
+                    Return False
+                End If
+                Dim lintTemplateID As Integer = lbinReader.ReadUInt16()
+                lbinReader.ReadUInt16() 'padding
+                Dim lbData() As Byte = lbinReader.ReadBytes(CInt(liLength - 8))
+
+                Dim liMsgVer As Short = If(Me.ETIVersion > 2 AndAlso Me.ETIVersion < 10, CShort(Me.ETIVersion * 10), Me.ETIVersion)
+                Me.ProcessMessage(CShort(EurexETI.GetMessageTypeForTemplate(lintTemplateID)), liMsgVer, lbData)
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("EurexETISocketConnection::ProcessBufferImp", "Error", ex)
+                Return False
+            End Try
+        End Function
+
     End Class
 #End Region
 

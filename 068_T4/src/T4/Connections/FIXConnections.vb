@@ -239,7 +239,23 @@ Namespace T4.Connections
             End Try
 
         End Function
-        
+
+        ''' <summary>
+        ''' Cuts one FIX message out of the read stream (FIXFraming.ReadFIXMessage) and hands it on
+        ''' decoded as the type its 35 field names in this link's FIX version.
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                Dim lstrMsgType As String = Nothing
+                Dim lbData() As Byte = Nothing
+                If Not FIXFraming.ReadFIXMessage(Me.moReadStream, lstrMsgType, lbData) Then Return False
+                Me.ProcessMessage(CShort(FIXUtil.FIXToMsgType(lstrMsgType, Me.menFixMessageVersion)), CShort(Me.menFixMessageVersion), lbData)
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("FIXSocketConnection::ProcessBufferImp", "Error", ex)
+                Return False
+            End Try
+        End Function
 
     End Class
 
@@ -439,6 +455,22 @@ Namespace T4.Connections
 
         End Function
 
+        ''' <summary>
+        ''' Cuts one FIX message out of the read stream (FIXFraming.ReadFIXMessage) and hands it on
+        ''' decoded as the type its 35 field names in this link's FIX version.
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                Dim lstrMsgType As String = Nothing
+                Dim lbData() As Byte = Nothing
+                If Not FIXFraming.ReadFIXMessage(Me.moReadStream, lstrMsgType, lbData) Then Return False
+                Me.ProcessMessage(CShort(FIXUtil.FIXToMsgType(lstrMsgType, Me.menFixMessageVersion)), CShort(Me.menFixMessageVersion), lbData)
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("FIXSSLConnection::ProcessBufferImp", "Error", ex)
+                Return False
+            End Try
+        End Function
 
     End Class
 
@@ -493,10 +525,10 @@ Namespace T4.Connections
 
                 ' The certificate name is resolved against the application's startup folder. The
                 ' check avoids a doubled backslash.
-                If Microsoft.VisualBasic.Right(Application.StartupPath, 1) <> "\" Then
-                    lstrCert = Application.StartupPath + "\" + lstrCert
+                If Microsoft.VisualBasic.Right(System.Windows.Forms.Application.StartupPath, 1) <> "\" Then
+                    lstrCert = System.Windows.Forms.Application.StartupPath + "\" + lstrCert
                 Else
-                    lstrCert = Application.StartupPath + lstrCert
+                    lstrCert = System.Windows.Forms.Application.StartupPath + lstrCert
                 End If
 
                 ' A missing certificate file only traces. Listening still starts, but
@@ -628,5 +660,57 @@ Namespace T4.Connections
     End Class
 #End Region
 
+
+    ''' <summary>
+    ''' Receive side of the FIX links. A message is "8=begin|9=length|", then length body bytes
+    ''' starting with "35=type|", then the "10=checksum|" trailer (| is SOH), as OnSendMessage
+    ''' writes it.
+    ''' </summary>
+    Friend Module FIXFraming
+
+        ''' <summary>
+        ''' Reads the message at the stream's position and moves past it: psType gets the 35 value
+        ''' and pbData the fields after it (what OnSendMessage takes from Message.Bytes). Returns
+        ''' False, the position unchanged, while the message is not all buffered. A message whose
+        ''' second field is not 9 throws, as its length is unknown.
+        ''' </summary>
+        Friend Function ReadFIXMessage(ByVal poStream As MemoryStream, ByRef psType As String, ByRef pbData() As Byte) As Boolean
+            Dim lbBuffer() As Byte = poStream.GetBuffer()
+            Dim liStart As Integer = CInt(poStream.Position)
+            Dim liLength As Integer = CInt(poStream.Length)
+
+            Dim liBeginEnd As Integer = Array.IndexOf(lbBuffer, CByte(1), liStart, liLength - liStart)
+            If liBeginEnd < 0 Then Return False
+            Dim liLengthEnd As Integer = Array.IndexOf(lbBuffer, CByte(1), liBeginEnd + 1, liLength - liBeginEnd - 1)
+            If liLengthEnd < 0 Then Return False
+            Dim lstrField As String = Encoding.ASCII.GetString(lbBuffer, liBeginEnd + 1, liLengthEnd - liBeginEnd - 1)
+            If Not lstrField.StartsWith("9=") Then Throw New InvalidDataException("FIX BodyLength (9) expected, but [" & lstrField & "] received")
+
+            Dim liBody As Integer = liLengthEnd + 1
+            Dim liBodyEnd As Integer = liBody + Convert.ToInt32(lstrField.Substring(2))
+            If liBodyEnd >= liLength Then Return False
+            Dim liTrailerEnd As Integer = Array.IndexOf(lbBuffer, CByte(1), liBodyEnd, liLength - liBodyEnd)
+            If liTrailerEnd < 0 Then Return False
+
+            ' The body begins with the 35 field: "35=D|" gives type "D".
+            Dim liTypeEnd As Integer = Array.IndexOf(lbBuffer, CByte(1), liBody, liBodyEnd - liBody)
+            If liTypeEnd < 0 Then Throw New InvalidDataException("FIX MsgType (35) missing")
+            psType = Encoding.ASCII.GetString(lbBuffer, liBody, liTypeEnd - liBody).Substring(3)
+            ReDim pbData(liBodyEnd - liTypeEnd - 2)
+            Array.Copy(lbBuffer, liTypeEnd + 1, pbData, 0, pbData.Length)
+
+            poStream.Position = liTrailerEnd + 1
+            Return True
+        End Function
+
+    End Module
+
+    ''' <summary>
+    ''' Written for the build: the FIX links write ControlChars.Soh, the FIX field separator, which
+    ''' Visual Basic's ControlChars does not hold. In this namespace the name means this class.
+    ''' </summary>
+    Friend NotInheritable Class ControlChars
+        Public Const Soh As Char = ChrW(1)
+    End Class
 
 End Namespace

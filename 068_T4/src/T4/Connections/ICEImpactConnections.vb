@@ -85,6 +85,23 @@ Namespace T4.Connections
             Return False
         End Function
 
+        ''' <summary>
+        ''' Cuts one message out of the read stream (ICEImpactFraming.ReadICEImpactMessage) and
+        ''' hands it on decoded as the type its code names in this link's ICE message version.
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                Dim lenMsgType As MessageType
+                Dim lbData() As Byte = Nothing
+                If Not ICEImpactFraming.ReadICEImpactMessage(Me.moReadStream, Me.menICEMessageVersion, lenMsgType, lbData) Then Return False
+                Me.ProcessMessage(CShort(lenMsgType), CShort(Me.menICEMessageVersion), lbData)
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("ICEImpactSocketConnection::ProcessBufferImp", "Error", ex)
+                Return False
+            End Try
+        End Function
+
     End Class
 
     ''' ----------------------------------------------------------------------------------------------
@@ -158,8 +175,53 @@ Namespace T4.Connections
             Return False
         End Function
 
+        ''' <summary>
+        ''' Cuts one message out of the read stream (ICEImpactFraming.ReadICEImpactMessage) and
+        ''' hands it on decoded as the type its code names in this link's ICE message version.
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                Dim lenMsgType As MessageType
+                Dim lbData() As Byte = Nothing
+                If Not ICEImpactFraming.ReadICEImpactMessage(Me.moReadStream, Me.menICEMessageVersion, lenMsgType, lbData) Then Return False
+                Me.ProcessMessage(CShort(lenMsgType), CShort(Me.menICEMessageVersion), lbData)
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("ICEImpactSSLConnection::ProcessBufferImp", "Error", ex)
+                Return False
+            End Try
+        End Function
+
     End Class
 #End Region
 
+
+    ''' <summary>
+    ''' Receive side of the ICE iMpact links: a 1-byte type code, a 2-byte big-endian body size
+    ''' and the body, as OnSendMessage writes it.
+    ''' </summary>
+    Friend Module ICEImpactFraming
+
+        ''' <summary>
+        ''' Reads the message at the stream's position and moves past it; penType is the code's
+        ''' MessageType for penVersion (ICEImpact.GetMessageTypeFromICEMessageTypeCode) and pbData
+        ''' the body. Returns False, the position unchanged, while the message is not all buffered.
+        ''' </summary>
+        Friend Function ReadICEImpactMessage(ByVal poStream As MemoryStream, ByVal penVersion As ICEImpact.MessageVersion, ByRef penType As MessageType, ByRef pbData() As Byte) As Boolean
+            If poStream.Position + 3 > poStream.Length Then Return False
+            Dim llStart As Long = poStream.Position
+            Dim loReader As New BinaryReader(poStream)
+            Dim lstrMsgTypeCode As String = Chr(loReader.ReadByte())
+            Dim liMessageSize As Integer = IPAddress.NetworkToHostOrder(loReader.ReadInt16()) And &HFFFF
+            If poStream.Position + liMessageSize > poStream.Length Then
+                poStream.Position = llStart
+                Return False
+            End If
+            penType = ICEImpact.GetMessageTypeFromICEMessageTypeCode(lstrMsgTypeCode, penVersion)
+            pbData = loReader.ReadBytes(liMessageSize)
+            Return True
+        End Function
+
+    End Module
 
 End Namespace

@@ -121,6 +121,58 @@ Namespace T4.Connections
 
         End Function
 
+        ''' <summary>
+        ''' Receive side, the envelope OnSendMessage writes: UInt16 packet length, message count
+        ''' (0 is a heartbeat), pad, UInt32 sequence number, UInt64 timestamp; then each message as
+        ''' UInt16 length (its 4 header bytes included), UInt16 LMESource type code and the body.
+        ''' Messages carry the packet's sequence number onwards; a heartbeat is handed on as
+        ''' MsgLMESourceHeartbeat with the packet's number.
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                If Me.moReadStream.Position + 16 > Me.moReadStream.Length Then Return False
+                Dim llStart As Long = Me.moReadStream.Position
+                Dim loReader As New BinaryReader(Me.moReadStream)
+                Dim liPacketLength As Integer = loReader.ReadUInt16()
+                If llStart + liPacketLength > Me.moReadStream.Length Then
+                    Me.moReadStream.Position = llStart
+                    Return False
+                End If
+                Dim liCount As Integer = loReader.ReadByte()
+                loReader.ReadByte() 'pad
+                Dim liSeqNum As UInt32 = loReader.ReadUInt32()
+                loReader.ReadUInt64() 'timestamp
+
+                If liCount = 0 Then
+                    Dim loHeartbeat As MsgLMESource = CType(Messages.Message.GetMessageFromMessageType(MessageType.ConnectionHeartbeat, 0, New Byte() {}), MsgLMESource)
+                    loHeartbeat.SeqNum = liSeqNum
+                    Me.ProcessMessage(loHeartbeat)
+                End If
+
+                For liMsg As Integer = 0 To liCount - 1
+                    Dim liLength As Integer = loReader.ReadUInt16()
+                    Dim liTypeCode As Integer = loReader.ReadUInt16()
+                    Dim lbData() As Byte = loReader.ReadBytes(liLength - 4)
+                    Dim lenMsgType As MessageType? = LMESource.GetMessageTypeFromLMESourceMessageTypeCode(liTypeCode)
+                    Me.miLastRecvSeqNum = liSeqNum + liMsg
+                    If lenMsgType.HasValue Then
+                        Dim loMessage As MsgLMESource = CType(Messages.Message.GetMessageFromMessageType(lenMsgType.Value, 0, lbData), MsgLMESource)
+                        loMessage.SeqNum = CUInt(Me.miLastRecvSeqNum)
+                        Me.ProcessMessage(loMessage)
+                    Else
+                        Trace.WriteLine("LMESourceSocketConnection::ProcessBufferImp " & Me.GetDescription() & " Unrecognised LMESource message type: " & liTypeCode, "Error")
+                    End If
+                Next
+
+                Me.moReadStream.Position = llStart + liPacketLength
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("LMESourceSocketConnection::ProcessBufferImp", "Error", ex)
+                Return False
+            End Try
+        End Function
+
+
     End Class
 
 #End Region

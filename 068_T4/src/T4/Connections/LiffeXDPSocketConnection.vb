@@ -43,6 +43,33 @@ Namespace T4.Connections
             End Try
         End Function
 
+        ''' <summary>
+        ''' Receive side. Each packet starts with the 16-byte XDP header, big-endian: Int16 length
+        ''' (header included), Int16 packet type, ... The whole packet goes to the message its
+        ''' packet type names (LiffeXDP.GetMessageTypeForPacketType), which parses the header too.
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Try
+                If Me.moReadStream.Position + 16 > Me.moReadStream.Length Then Return False
+                Dim llStart As Long = Me.moReadStream.Position
+                Dim loReader As New IO.BinaryReader(Me.moReadStream)
+                Dim liLength As Integer = System.Net.IPAddress.NetworkToHostOrder(loReader.ReadInt16()) And &HFFFF
+                Dim liPacketType As Short = System.Net.IPAddress.NetworkToHostOrder(loReader.ReadInt16())
+                If llStart + liLength > Me.moReadStream.Length Then
+                    Me.moReadStream.Position = llStart
+                    Return False
+                End If
+                Me.moReadStream.Position = llStart
+                Dim lbPacket() As Byte = loReader.ReadBytes(liLength)
+                Me.ProcessMessage(CShort(LiffeXDP.GetMessageTypeForPacketType(liPacketType)), 0, lbPacket)
+                Return True
+            Catch ex As Exception
+                Me.StandardDisconnectOnError("LiffeXDPSocketConnection::ProcessBufferImp", "Error", ex)
+                Return False
+            End Try
+        End Function
+
+
     End Class
 
 #End Region

@@ -67,17 +67,17 @@ Namespace T4.Connections
     ''' </summary>
     Private Function MsgTypeToNtKN(ByVal penType As MessageType) As String
       Select Case penType
-        Case MessageType.ConnectionLogin
+        Case MessageType.NtKNLogin
           Return "LOGIN"
-        Case MessageType.Status
+        Case MessageType.NtKNStatus
           Return "STATUS"
         Case MessageType.Heartbeat
           Return "HEARTBEAT"
-        Case MessageType.InstrumentUpdate
+        Case MessageType.NtKNUpdate
           Return "UPDATE"
-        Case MessageType.InstrumentDelete
+        Case MessageType.NtKNDelete
           Return "DELETE"
-        Case MessageType.InstrumentRequest
+        Case MessageType.NtKNRequest
           Return "REQUEST"
         Case Else
           Return ""
@@ -91,23 +91,67 @@ Namespace T4.Connections
     Private Function NtKNToMsgType(ByVal psType As String) As MessageType
       Select Case psType
         Case "LOGIN"
-          Return MessageType.ConnectionLogin
+          Return MessageType.NtKNLogin
         Case "STATUS"
-          Return MessageType.Status
+          Return MessageType.NtKNStatus
         Case "HEARTBEAT"
           Return MessageType.Heartbeat
         Case "UPDATE"
-          Return MessageType.InstrumentUpdate
+          Return MessageType.NtKNUpdate
         Case "DELETE"
-          Return MessageType.InstrumentDelete
+          Return MessageType.NtKNDelete
         Case "REQUEST"
-          Return MessageType.InstrumentRequest
+          Return MessageType.NtKNRequest
       End Select
     End Function
 
 #End Region
 
 #Region "Receive"
+
+    ''' <summary>
+    ''' Receive side, the framing OnSendMessage writes: a six-digit length, then that many
+    ''' characters of {"msg_type":..,"sequence_number":..,"values":..} (non-ASCII text comes as
+    ''' \u escapes, so characters are bytes). The values, as GetMsgXML's tree, go to the message
+    ''' msg_type names (NtKNToMsgType).
+    ''' </summary>
+    Protected Overrides Function ProcessBufferImp() As Boolean
+      Try
+        If Me.moReadStream.Position + 6 > Me.moReadStream.Length Then Return False
+        Dim llStart As Long = Me.moReadStream.Position
+        Dim lbPrefix(5) As Byte
+        Me.moReadStream.Read(lbPrefix, 0, 6)
+        Dim lnLength As Integer = Convert.ToInt32(System.Text.Encoding.ASCII.GetString(lbPrefix))
+        If Me.moReadStream.Position + lnLength > Me.moReadStream.Length Then
+          Me.moReadStream.Position = llStart
+          Return False
+        End If
+        Dim lbBody(lnLength - 1) As Byte
+        Me.moReadStream.Read(lbBody, 0, lnLength)
+        Dim lsMessage As String = System.Text.Encoding.UTF8.GetString(lbBody)
+        If goSwitchTrace.TraceInfo Then
+          Trace.WriteLine("NtKNConnection2::ProcessBufferImp " & Me.GetDescription() & " " & lsMessage, "T4Connection")
+        End If
+
+        Dim lsType As String = ""
+        Dim poValues As Xml.XmlNode = Nothing
+        For Each poItem As Xml.XmlNode In GetMsgXML(lsMessage).FirstChild.ChildNodes
+          Select Case XMLUtil.GetAttribute(poItem, "Key", "")
+            Case "msg_type" : lsType = XMLUtil.GetAttribute(poItem, "Value", "")
+            Case "sequence_number" : mlSeqRec = Convert.ToInt64(XMLUtil.GetAttribute(poItem, "Value", "0"))
+            Case "values" : poValues = poItem.FirstChild
+          End Select
+        Next
+        Dim lbData() As Byte = New Byte() {}
+        If poValues IsNot Nothing Then lbData = System.Text.Encoding.UTF8.GetBytes(poValues.OuterXml)
+        Me.ProcessMessage(CShort(NtKNToMsgType(lsType)), 0, lbData)
+        Return True
+      Catch ex As Exception
+        Me.StandardDisconnectOnError("NtKNConnection2::ProcessBufferImp", "Error", ex)
+        Return False
+      End Try
+    End Function
+
 
     ''' <summary>
     ''' Parses one JSON value under a "Root" element. For {"a":1} the result is Root &gt; Msg &gt;
