@@ -39,10 +39,11 @@ Public Class MsgLiffeXDPHeartbeat
         loMemStream = New MemoryStream()
         loWriter = New BinaryWriter(loMemStream)
 
-        ' Encode the header
+        ' The packet is the 16-byte header alone; WriteHeader takes the Length field from the
+        ' stream, so the stream is given the header's length first.
+        loMemStream.SetLength(16)
         WriteHeader(loWriter)
 
-        ' The output is the 16-byte header alone, since nothing was written before WriteHeader.
         Return loMemStream.ToArray()
     End Function
 

@@ -61,6 +61,8 @@ Namespace T4.Connections
                 Dim llStart As Long = Me.moReadStream.Position
                 Dim loReader As New IO.BinaryReader(Me.moReadStream)
                 Dim liUnitLength As Integer = loReader.ReadUInt16()
+                ' A length shorter than the header means the framing is lost.
+                If liUnitLength < 8 Then Throw New IO.InvalidDataException("Packet length " & liUnitLength & " is shorter than its header")
                 If llStart + liUnitLength > Me.moReadStream.Length Then
                     Me.moReadStream.Position = llStart
                     Return False

@@ -134,6 +134,8 @@ Namespace T4.Connections
                 Dim llStart As Long = Me.moReadStream.Position
                 Dim loReader As New BinaryReader(Me.moReadStream)
                 Dim liPacketLength As Integer = loReader.ReadUInt16()
+                ' A length shorter than the header means the framing is lost.
+                If liPacketLength < 16 Then Throw New IO.InvalidDataException("Packet length " & liPacketLength & " is shorter than its header")
                 If llStart + liPacketLength > Me.moReadStream.Length Then
                     Me.moReadStream.Position = llStart
                     Return False

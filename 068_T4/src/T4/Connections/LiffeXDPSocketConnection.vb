@@ -55,6 +55,8 @@ Namespace T4.Connections
                 Dim loReader As New IO.BinaryReader(Me.moReadStream)
                 Dim liLength As Integer = System.Net.IPAddress.NetworkToHostOrder(loReader.ReadInt16()) And &HFFFF
                 Dim liPacketType As Short = System.Net.IPAddress.NetworkToHostOrder(loReader.ReadInt16())
+                ' A length shorter than the header means the framing is lost.
+                If liLength < 16 Then Throw New IO.InvalidDataException("Packet length " & liLength & " is shorter than its header")
                 If llStart + liLength > Me.moReadStream.Length Then
                     Me.moReadStream.Position = llStart
                     Return False
