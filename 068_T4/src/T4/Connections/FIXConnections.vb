@@ -36,6 +36,17 @@ Namespace T4.Connections
         End Property
 
         ''' <summary>
+        ''' Keeps the begin string (tag 8) the peer's messages carry, "FIX.4.2" for "8=FIX.4.2", as
+        ''' ConnectionFixMessageVersion, then reads the message as FIXSSLConnection does.
+        ''' </summary>
+        Protected Overrides Function ProcessBufferImp() As Boolean
+            Dim liEnd As Integer
+            Dim lbBuffer() As Byte = SliceArray(Me.moReadStream.GetBuffer(), CInt(Me.moReadStream.Position), CInt(Me.moReadStream.Length) - 1)
+            If ParseTagFromArray(lbBuffer, 0, liEnd) = 8 Then Me.msConnectionFixBeginString = ParseStringMessageValue(lbBuffer, 0, liEnd)
+            Return MyBase.ProcessBufferImp()
+        End Function
+
+        ''' <summary>
         ''' iEnd is inclusive, and Dim a(n) creates n + 1 elements. For example, (data, 2, 5)
         ''' returns data(2) through data(5), which is 4 bytes.
         ''' </summary>
