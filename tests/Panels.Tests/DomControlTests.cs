@@ -219,4 +219,39 @@ public class DomControlTests
             panel.Dispose();
         }
     }
+
+    // The DOM's centre-price line (src/_'s DomCenterPriceLine): switched on with a colour in the DOM's settings, the
+    // ladder draws it across the control on the lower edge of the centre price's row.
+    [Fact]
+    public void Dom_control_draws_its_centre_price_line_once_switched_on_in_its_settings()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMK" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, null);
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        var settings = control.Settings;
+        var line = settings.OfType<SettingItemGroup>().SelectMany(g => (IList<SettingItem>)g.Value).OfType<SettingItemLineOptions>().Single();
+        line.Value = new LineOptions { Enabled = true, Color = Color.Red, Width = 1, LineStyle = LineStyle.Solid, WithCheckBox = true };
+        control.Settings = settings;
+        Assert.True(control.ShowCenterLine);
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        var centre = Field<object>(control, "scalperCenteringRenderer");
+        var bounds = (Rectangle)centre.GetType().GetProperty("ControlBounds")!.GetValue(centre)!;
+        var red = Enumerable.Range(0, bitmap.Height).Where(y => bitmap.GetPixel(bounds.X + bounds.Width / 2, y).ToArgb() == Color.Red.ToArgb()).ToList();
+        int rowTop = model.PriceToPixel(bounds.Top, model.GetCenterPrice());
+        Assert.Equal([rowTop + model.Tick_HeightPixel], red);
+    }
 }

@@ -102,6 +102,31 @@ public class EventTradingPanelTests
         }
     }
 
+    // The level-1 bar's "Current time" item (src/_'s date-time item) shows its time as the core's long time once that
+    // format is chosen in its settings (its selector threw on opening: the chosen item was cast to a list).
+    [Fact]
+    public void The_level1_bars_time_item_shows_the_long_time_chosen_in_its_settings()
+    {
+        var (panel, vendor, connection) = Open();
+        try
+        {
+            var item = Field<List<ToolbarRendererLevel1Item>>(Field<Level1BarManager>(panel, "level1BarManager"), "items").Single(i => i.Id == "CurrentTime");
+            var settings = item.Settings;
+            settings.OfType<SettingItemSelectorLocalized>().Single().Value = 1; // the second format: the long time
+            item.Settings = settings;
+            item.Visible = true;
+            vendor.Quote(BinaryTestVendor.UNDERLIER, 100.25, 100.5, 100.4); // a quote has the bar refreshed on its next tick
+            panel.OnAsyncTimer();
+
+            var time = (DateTime)typeof(ToolbarRendererLevel1Item).GetField("value", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(item)!;
+            Assert.Equal(Core.Instance.TimeUtils.GetFormatedLongTime(time), item.ValueText);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     // Each strike of the binary series is a row ("settles above K?"): "Yes" is its call, "No" its put, and the Yes button
     // buys the call through the core (the panel had passed the pair to the row the other way round).
     [Fact]

@@ -9,3 +9,5 @@ global using PositionLifoComparer = TradingPlatform.PresentationLayer.Plugins.Sc
 global using PositionMaxVolumeComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalPositionComparer_Volume;
 // `LocalOrders.LocalOrderEventArgs`: the core's local orders namespace.
 global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
+// The level-1 bar's date/time item (Level1BarManager) is src/_'s ToolbarRendererLevel1DateTimeItem (dom20).
+global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;

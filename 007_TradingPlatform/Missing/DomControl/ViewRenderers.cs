@@ -96,54 +96,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         }
     }
 
-    /// <summary>A line across the ladder at the centring price.</summary>
-    public class ScalperCenteringRenderer : IDisposable
-    {
-        private readonly DOMDataModelBase model;
-        private double centerPrice = double.NaN;
-
-        public Rectangle ControlBounds;
-
-        public bool Visible { get; set; }
-
-        public Color LineColor { get; set; } = Color.Gray;
-
-        public ScalperCenteringRenderer(DOMDataModelBase model) => this.model = model;
-
-        public IList<SettingItem> Settings
-        {
-            get => new List<SettingItem> { new SettingItemBoolean(nameof(Visible), Visible) };
-            set
-            {
-                if (value?.FirstOrDefault(s => s.Name == nameof(Visible))?.Value is bool visible)
-                    Visible = visible;
-            }
-        }
-
-        public void RefreshValue() => centerPrice = model.GetCenterPrice();
-
-        public void Render(Graphics gr)
-        {
-            if (!Visible || model.Symbol == null)
-                return;
-            if (double.IsNaN(centerPrice))
-                RefreshValue();
-            if (double.IsNaN(centerPrice))
-                return;
-            var y = model.PriceToPixel(ControlBounds.Top, centerPrice) + model.Tick_HeightPixel / 2;
-            if (y < ControlBounds.Top || y > ControlBounds.Bottom)
-                return;
-            using var pen = new Pen(LineColor) { DashStyle = System.Drawing.Drawing2D.DashStyle.Dash };
-            gr.DrawLine(pen, ControlBounds.Left, y, ControlBounds.Right, y);
-        }
-
-        public void OnThemeChanged() => LineColor = Application.Instance?.Themes?.SelectedTheme?.AccentColor ?? Color.Gray;
-
-        public void Dispose()
-        {
-        }
-    }
-
     /// <summary>The orders of the account on the symbol as a small table (price, side, quantity) over the price column.</summary>
     public class ScalperOrderTableRenderer : ScalperRendererBase
     {

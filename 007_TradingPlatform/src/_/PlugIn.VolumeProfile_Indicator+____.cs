@@ -44,7 +44,7 @@ namespace 냤
           {
             Text = obj.GetDescription().@_(providerName: g.qf.냄낛())
           });
-        settingItemList.Add((SettingItem) new SettingItemSelectorLocalized(this.DateTimeFormatSettingId, (IEnumerable<SelectItem>) list.GetItemByValue<int>((int) this.dateTimeFormat), list)
+        settingItemList.Add((SettingItem) new SettingItemSelectorLocalized(this.DateTimeFormatSettingId, list.GetItemByValue<int>((int) this.dateTimeFormat), list)
         {
           Text = loc._(g.qf.냄냫(), providerName: g.qf.냄낛()),
           Relation = (SettingItemRelation) rel

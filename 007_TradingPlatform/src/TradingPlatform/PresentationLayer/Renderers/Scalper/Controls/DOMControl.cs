@@ -53,7 +53,7 @@ public sealed class DOMControl :
     private MoneyRenderer moneyRenderer;
     private PriceRenderer priceRenderer;
     private PositionInfoRenderer positionInfoRenderer;
-    private ScalperCenteringRenderer scalperCenteringRenderer;
+    private 냣.DomCenterPriceLine scalperCenteringRenderer;
     private ImbalanceRenderer imbalanceRenderer;
     private ScalperTotalRenderer totalBarRenderer;
     private CumulativeSizeRenderer askCummulativeSizeRenderer;
@@ -1452,7 +1452,7 @@ public sealed class DOMControl :
         base.InitRenderers();
 
         positionInfoRenderer = new PositionInfoRenderer();
-        scalperCenteringRenderer = new ScalperCenteringRenderer(dataModel);
+        scalperCenteringRenderer = new 냣.DomCenterPriceLine(dataModel);
 
         positionInfoRenderer.VisabilityChanged += LayoutRenderers;
 
@@ -2173,7 +2173,7 @@ public sealed class DOMControl :
         base.DrawBitmap(gr);
 
         positionInfoRenderer.Draw(gr);
-        scalperCenteringRenderer.Render(gr);
+        scalperCenteringRenderer.Draw(gr);
 
         // The edit-quantity box is 150×70 px and centered horizontally. Its top is half the
         // control height minus 25 px, and it is drawn over everything else.
@@ -2200,7 +2200,7 @@ public sealed class DOMControl :
             model.RecalculateItems();
             if (ShowCenterLine)
             {
-                scalperCenteringRenderer?.RefreshValue();
+                scalperCenteringRenderer?.RecalculateCenterPrice();
             }
             RedrawBuffer();
         }
@@ -2262,7 +2262,7 @@ public sealed class DOMControl :
         ((DOMDataModelBase)model).CalculateAtoCentrValue();
         if (ShowCenterLine)
         {
-            scalperCenteringRenderer.RefreshValue();
+            scalperCenteringRenderer.RecalculateCenterPrice();
         }
     }
 
@@ -2781,7 +2781,7 @@ public sealed class DOMControl :
             }
         }
 
-        scalperCenteringRenderer?.RefreshValue();
+        scalperCenteringRenderer?.RecalculateCenterPrice();
     }
 
     /// <summary>
