@@ -254,4 +254,36 @@ public class DomControlTests
         int rowTop = model.PriceToPixel(bounds.Top, model.GetCenterPrice());
         Assert.Equal([rowTop + model.Tick_HeightPixel], red);
     }
+
+    // A working limit order stands in the DOM's buy column at its price, labelled with the limit-order label set in the
+    // DOM's settings (the order labels are CustomScalper's SmartViewStrings, which pick the label by the order's type id).
+    [Fact]
+    public void Dom_control_labels_a_working_limit_order_with_the_label_set_in_its_settings()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOML" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, null);
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        var settings = control.Settings;
+        static IEnumerable<SettingItem> All(IEnumerable<SettingItem> items)
+            => items.SelectMany(i => i is SettingItemGroup g ? All((IList<SettingItem>)g.Value) : [i]);
+        All(settings).Single(i => i.Name == "{strings.g_ordersTypes}").Value = "BUY-LIMIT";
+        control.Settings = settings;
+
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 99, Quantity = 2, TimeInForce = TimeInForce.GTC });
+
+        var byPrice = Field<System.Collections.IDictionary>(Field<object>(control, "bestBidRenderer"), "_visibleObjectsByPrice");
+        Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(99d), 60000));
+        var order = byPrice[99d]!;
+        Assert.Equal("BUY-LIMIT 2", order.GetType().GetProperty("Text")!.GetValue(order));
+    }
 }

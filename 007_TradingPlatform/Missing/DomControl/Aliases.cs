@@ -11,3 +11,5 @@ global using PositionMaxVolumeComparer = TradingPlatform.PresentationLayer.Plugi
 global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
 // The level-1 bar's date/time item (Level1BarManager) is src/_'s ToolbarRendererLevel1DateTimeItem (dom20).
 global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;
+// The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings (dom20).
+global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;

@@ -111,28 +111,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
         }
     }
 
-    /// <summary>The labels the order columns write on an order (by its type) and on its parts; set in the DOM settings.</summary>
-    public sealed class OrderTypeLabels
-    {
-        public string LimitOrder = "LMT";
-        public string StopOrder = "STP";
-        public string StopLimit = "STL";
-        public string SL = "SL";
-        public string TP = "TP";
-        public string Qty = "Qty";
-        public string Queue = "Q";
-        public string Points = "pt";
-        public string Ticks = "t";
-
-        public string For(OrderType orderType) => orderType?.Behavior switch
-        {
-            OrderTypeBehavior.Stop => StopOrder,
-            OrderTypeBehavior.StopLimit => StopLimit,
-            OrderTypeBehavior.Limit => LimitOrder,
-            _ => orderType?.Name ?? string.Empty
-        };
-    }
-
     /// <summary>A translucent band the order columns paint over the rows a new buy/sell would take.</summary>
     public sealed class HighlightArea
     {

@@ -109,12 +109,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRen
     /// <summary>An order column: the account's working orders on the symbol at their prices.</summary>
     internal abstract class OrderRenderer : TradingObjectsRendererBase
     {
-        public OrderTypeLabels Labels { get; }
+        internal OrderTypeLabels Labels { get; }
 
         /// <summary>The opposite side's column.</summary>
         public OrderRenderer OtherRenderer { get; set; }
 
-        protected OrderRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, IGetOrderParameters getOrderParameters, SubOrdersRenderer subOrders, IModifierKeys modifier, Action clearCache, OrderTypeLabels labels)
+        private protected OrderRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, IGetOrderParameters getOrderParameters, SubOrdersRenderer subOrders, IModifierKeys modifier, Action clearCache, OrderTypeLabels labels)
             : base(settings, dataModel, getOrderParameters, subOrders, modifier, clearCache, subOrders)
         {
             Labels = labels;
@@ -135,7 +135,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRen
     /// <summary>The buy+sell order column.</summary>
     internal class BrushRenderer : OrderRenderer
     {
-        public BrushRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, IGetOrderParameters getOrderParameters, SubOrdersRenderer subOrders, IModifierKeys modifier, Action clearCache, OrderTypeLabels labels)
+        internal BrushRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, IGetOrderParameters getOrderParameters, SubOrdersRenderer subOrders, IModifierKeys modifier, Action clearCache, OrderTypeLabels labels)
             : base(settings, dataModel, getOrderParameters, subOrders, modifier, clearCache, labels) { }
 
         protected override bool IsSupportedObject(ITradingObject tradingObject) => tradingObject is IOrder;
@@ -146,7 +146,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRen
     {
         public Side Side { get; }
 
-        public SideBrushRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Side side, IGetOrderParameters getOrderParameters, SubOrdersRenderer subOrders, IModifierKeys modifier, Action clearCache, OrderTypeLabels labels)
+        internal SideBrushRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Side side, IGetOrderParameters getOrderParameters, SubOrdersRenderer subOrders, IModifierKeys modifier, Action clearCache, OrderTypeLabels labels)
             : base(settings, dataModel, getOrderParameters, subOrders, modifier, clearCache, labels)
         {
             Side = side;

@@ -142,10 +142,18 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
         public override void Draw(Graphics gr, Rectangle rectangle, VisibleObjectPaintingVariables variables)
         {
-            var type = Order.OrderType ?? Core.Instance.GetOrderType(Order.OrderTypeId, Order.ConnectionId);
-            var label = Labels?.For(type) ?? type?.Name;
-            var quantity = Order.Symbol?.FormatQuantity(Order.RemainingQuantity) ?? Order.RemainingQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture);
-            DrawLabel(gr, rectangle, SideColor(Order.Side), $"{label} {quantity}");
+            DrawLabel(gr, rectangle, SideColor(Order.Side), Text);
+        }
+
+        /// <summary>The order type's label from the DOM settings (by the order's type id), then the remaining quantity.</summary>
+        public string Text
+        {
+            get
+            {
+                var label = Labels?.ResolveFlag(Order.OrderTypeId) ?? Order.OrderTypeId;
+                var quantity = Order.Symbol?.FormatQuantity(Order.RemainingQuantity) ?? Order.RemainingQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture);
+                return $"{label} {quantity}";
+            }
         }
 
         public override void Close() => Core.Instance.CancelOrder(Order, Renderer?.SourceTitle);
