@@ -9,3 +9,7 @@ global using PositionLifoComparer = TradingPlatform.PresentationLayer.Plugins.Sc
 global using PositionMaxVolumeComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalPositionComparer_Volume;
 // `LocalOrders.LocalOrderEventArgs`: the core's local orders namespace.
 global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
+// The level-1 bar's date/time item (Level1BarManager) is src/_'s ToolbarRendererLevel1DateTimeItem (dom20).
+global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;
+// The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings (dom20).
+global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;
