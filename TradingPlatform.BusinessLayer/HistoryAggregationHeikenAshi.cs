@@ -3,6 +3,9 @@ namespace TradingPlatform.BusinessLayer;
 /// <summary>Heiken-Ashi candles built over bars of Source (a time unit, ticks or volume) of Value each, optionally smoothed twice.</summary>
 public partial class HistoryAggregationHeikenAshi : HistoryAggregation
 {
+    /// <summary>The kind as the time frame screen lists it.</summary>
+    public override string Title => "Heikin Ashi";
+
     public HeikenAshiSource Source { get; }
     public int Value { get; }
     public bool SetCloseToCurrentPriceForLastBar { get; }

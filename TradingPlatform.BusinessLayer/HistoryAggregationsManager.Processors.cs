@@ -21,14 +21,20 @@ public sealed partial class HistoryAggregationsManager
     /// </summary>
     private static HistoryProcessor CreatePartProcessor(HistoryAggregation aggregation)
     {
+        var type = FindPartProcessorType(aggregation);
+        return type == null ? null : (HistoryProcessor)Activator.CreateInstance(type, nonPublic: true);
+    }
+
+    /// <summary>The part processor type that builds the aggregation (found by name, none of its code run), or null.</summary>
+    private static Type FindPartProcessorType(HistoryAggregation aggregation)
+    {
         const string aggregationPrefix = nameof(HistoryAggregation);
         var name = aggregation.GetType().Name;
         if (!name.StartsWith(aggregationPrefix, StringComparison.Ordinal))
             return null;
         var processorName = nameof(HistoryProcessor) + name.Substring(aggregationPrefix.Length);
         PartsLoader.LoadParts();
-        var type = PartsLoader.FindTypes<HistoryProcessor>().FirstOrDefault(t => t.Name == processorName && !t.IsAbstract);
-        return type == null ? null : (HistoryProcessor)Activator.CreateInstance(type, nonPublic: true);
+        return PartsLoader.FindTypes<HistoryProcessor>().FirstOrDefault(t => t.Name == processorName && !t.IsAbstract);
     }
 }
 

@@ -13,6 +13,7 @@ public sealed partial class HistoryAggregationsManager
     {
         get
         {
+            _ = this.builtKinds.Value;
             lock (this.all)
                 return this.all.ToArray();
         }

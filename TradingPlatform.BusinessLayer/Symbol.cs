@@ -109,14 +109,14 @@ public partial class Symbol
     /// <summary>Money value of a move of the price by that many points for a quantity of lots.</summary>
     public double CalculateAmount(double points, double quantity) => points * quantity * this.LotSize;
 
-    /// <summary>History of this symbol from its connection's vendor.</summary>
+    /// <summary>History of this symbol from its connection's vendor (built from the vendor's where it doesn't serve the kind).</summary>
     public HistoricalData GetHistory(HistoryRequestParameters parameters)
     {
         parameters.Symbol ??= this;
         parameters.SymbolId ??= this.Id;
         try
         {
-            return new HistoricalData(this, parameters, this.Connection?.LoadHistory(parameters) ?? new List<IHistoryItem>());
+            return new HistoricalData(this, parameters, this.LoadBuiltHistory(parameters) ?? this.Connection?.LoadHistory(parameters) ?? new List<IHistoryItem>());
         }
         finally
         {

@@ -143,6 +143,28 @@ public class ChartPanelClassTests
             Assert.Contains(ChartPanelTestVendor.Requests, r => r.SymbolId == symbol.Id && r.Aggregation is HistoryAggregationTick);
     });
 
+    // The time frame screen lists Renko (031 builds it; the core offered only tick and time); picked and applied, the
+    // chart requests and shows the symbol's Renko history.
+    [Fact]
+    public void Renko_picked_in_the_time_frame_screen_loads_renko_bars() => Branded(() =>
+    {
+        var symbol = ChartPanelTestVendor.Symbol("CHP6");
+        var panel = OpenChart<ChartPanel.ChartPanel>("ChartPanel", symbol);
+        var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
+        Loaded(chart, s => s.HistoricalDataCount > 0);
+
+        var open = CustomSessionsManagerTests.Opened(() => typeof(ChartPanel.ChartPanel).GetMethod("TfController_Click", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, new object[] { null }));
+        var screen = PanelTests.Open<ChartPanel.AdditionalScreens.TimeFrameScreen>(open.Name, open.Parameters);
+        var types = CustomSessionsManagerTests.Get<TradingPlatform.PresentationLayer.Plugins.ViewControllers.DropDownViewController>(screen, "typeController");
+        types.Items.Single(i => i.Title == "Renko").Action();
+        Headless.Raise(screen.Window.Browser, "applytext");
+
+        Assert.IsType<HistoryAggregationRenko>(panel.CurrentHistoryAggregation);
+        Loaded(chart, s => s.CashItem?.historicalData?.Aggregation is HistoryAggregationRenko && s.HistoricalDataCount > 0);
+        lock (ChartPanelTestVendor.Requests)
+            Assert.Contains(ChartPanelTestVendor.Requests, r => r.SymbolId == symbol.Id && r.Aggregation is HistoryAggregationRenko { BrickSize: 10 });
+    });
+
     // The TPO chart panel (a ChartPanel on 007's TPO chart) opens the same way and its chart loads the symbol's history.
     [Fact]
     public void The_TPO_chart_panel_shows_the_symbols_history() => Branded(() =>
