@@ -3,7 +3,7 @@ namespace TradingPlatform.BusinessLayer.Integration;
 /// <summary>
 /// A vendor made of sub-vendors, one per role (symbols, quotes, history, volume analysis, trading). The connection
 /// drives it as one vendor: each call goes to the sub-vendor registered for its role, and every message a sub-vendor
-/// pushes is passed on as this vendor's own. Connect, OnConnected and Disconnect reach every registered sub-vendor.
+/// pushes is passed on as this vendor's own (reports, margin, trades metadata, multi-orders and custom requests go to the trading one). Connect, OnConnected and Disconnect reach every registered sub-vendor.
 /// </summary>
 public abstract class MultiVendor : Vendor
 {
@@ -133,4 +133,20 @@ public abstract class MultiVendor : Vendor
     public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters) => this.tradingVendor?.GetOrdersHistory(parameters) ?? base.GetOrdersHistory(parameters);
 
     public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => this.tradingVendor?.GetTrades(parameters) ?? base.GetTrades(parameters);
+
+    public override TradesHistoryMetadata GetTradesMetadata() => (this.tradingVendor as Vendor)?.GetTradesMetadata() ?? base.GetTradesMetadata();
+
+    public override IList<MessageReportType> GetReportsMetaData(CancellationToken token) => (this.tradingVendor as Vendor)?.GetReportsMetaData(token) ?? base.GetReportsMetaData(token);
+
+    public override Report GenerateReport(ReportRequestParameters reportRequestParameters) => (this.tradingVendor as Vendor)?.GenerateReport(reportRequestParameters) ?? base.GenerateReport(reportRequestParameters);
+
+    public override MarginInfo GetMarginInfo(OrderRequestParameters orderRequestParameters) => (this.tradingVendor as Vendor)?.GetMarginInfo(orderRequestParameters) ?? base.GetMarginInfo(orderRequestParameters);
+
+    public override TradingOperationResult PlaceMultiOrder(PlaceMultiOrderOrderRequestParameters parameters) => this.tradingVendor is Vendor vendor ? vendor.PlaceMultiOrder(parameters) : base.PlaceMultiOrder(parameters);
+
+    public override void SendCustomRequest(RequestParameters parameters)
+    {
+        if (this.tradingVendor is Vendor vendor)
+            vendor.SendCustomRequest(parameters);
+    }
 }

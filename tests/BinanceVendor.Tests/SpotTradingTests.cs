@@ -47,6 +47,21 @@ public sealed class SpotTradingTests
         }
     }
 
+    // The connection is a multi-vendor: its reports are its spot trading vendor's. The core lists them and Core.GetReport
+    // gives the deposit report with its columns (both fell to the base defaults before: no report types, no report).
+    [Fact]
+    public void The_core_lists_the_spot_reports_and_gets_the_deposit_report()
+    {
+        var connection = Trading();
+
+        var types = connection.BusinessObjects.ReportTypes;
+        Assert.Equal(new[] { "Trade History", "Transaction History", "Deposit History", "Withdrawal History" }, types.Select(t => t.Name));
+        var report = Core.Instance.GetReport(new ReportRequestParameters { ReportType = types.Single(t => t.Name == "Deposit History") });
+
+        Assert.NotNull(report);
+        Assert.Equal(6, report.Columns.Count);
+    }
+
     [Fact]
     public void Lists_the_account_and_its_balances_valued_at_the_exchanges_prices()
     {
