@@ -21,13 +21,14 @@ public partial class Connection
             .ToList();
     }
 
-    /// <summary>The options (strikes) of one expiration, from the vendor; known symbols are the connection's own.</summary>
+    /// <summary>The options (strikes) of one expiration, from the vendor, as the connection's symbols (new ones join them,
+    /// as a non-fixed list's look-up does, so the quotes and day bars the vendor sends for them reach them).</summary>
     public IList<Symbol> GetStrikes(GetStrikesRequestParameters parameters)
     {
         if (!this.Connected)
             return new List<Symbol>();
         return (this.Vendor.GetStrikes(parameters) ?? new List<MessageSymbolInfo>())
-            .Select(info => this.BusinessObjects.GetSymbol(info.Id) ?? new Symbol(ToMessageSymbol(info), this))
+            .Select(info => this.BusinessObjects.GetSymbol(info.Id) ?? this.BusinessObjects.AddOrUpdate(ToMessageSymbol(info)))
             .ToList();
     }
 }

@@ -43,6 +43,12 @@ public partial class Symbol
         Take(dayBar.AskSize, v => this.AskSize = v);
         Take(dayBar.Last, v => this.Last = v);
         Take(dayBar.LastSize, v => this.LastSize = v);
+        Take(dayBar.IV, v => this.IV = v);
+        Take(dayBar.Delta, v => this.Delta = v);
+        Take(dayBar.Gamma, v => this.Gamma = v);
+        Take(dayBar.Theta, v => this.Theta = v);
+        Take(dayBar.Vega, v => this.Vega = v);
+        Take(dayBar.Rho, v => this.Rho = v);
         if (dayBar.Ticks > 0)
             this.Ticks = dayBar.Ticks;
         if (dayBar.Trades > 0)

@@ -4,7 +4,7 @@
 // repository: here they are the markers those tables return ("{낸}", "{냎낣.냎낒냶}"...), taken as the client sends and
 // reads them. Served: the signed login (HMAC-SHA256 of "timestamp\nnonce\ndata" with the client secret), the currency
 // and instrument lists, chart bars (public/get_tradingview_chart_data), trades by instrument and time, subscribe and
-// unsubscribe, and pushes on the quote, trade and book channels of the subscribed instruments. The private (account and
+// unsubscribe, and pushes on the quote, trade, ticker and book channels of the subscribed instruments. The private (account and
 // trading) methods are in DeribitServer.Trading.cs.
 using System.Collections.Concurrent;
 using System.Security.Cryptography;
@@ -75,6 +75,21 @@ public sealed partial class DeribitExchange : LocalServer
             ["instrument_name"] = instrument, ["trade_id"] = Guid.NewGuid().ToString("N"), ["price"] = price, ["amount"] = amount,
             ["direction"] = buy ? "buy" : "sell", ["timestamp"] = Ms(time)
         });
+
+    /// <summary>Pushes an instrument's ticker (its mark volatility in percent and Greeks) to the sessions holding its ticker
+    /// channel, which the client names "{냐}" + instrument + "{냝}" (its table's markers) and reads as type.instrument.</summary>
+    public int PublishTicker(string instrument, DateTime time, double markIv, double delta, double gamma, double theta, double vega, double rho)
+    {
+        var data = new JObject
+        {
+            ["instrument_name"] = instrument, ["timestamp"] = Ms(time), ["mark_iv"] = markIv,
+            ["greeks"] = new JObject { ["delta"] = delta, ["gamma"] = gamma, ["theta"] = theta, ["vega"] = vega, ["rho"] = rho }
+        };
+        var sessions = Sessions.Where(s => { lock (Channels(s)) return Channels(s).Contains("{냐}" + instrument + "{냝}"); }).ToArray();
+        foreach (var session in sessions)
+            Notify(session, TickerType + "." + instrument, data);
+        return sessions.Length;
+    }
 
     /// <summary>Pushes a book change on the book channel: levels as [action, price, amount].</summary>
     public int PublishBook(string instrument, DateTime time, (string Action, decimal Price, decimal Amount)[] asks, (string Action, decimal Price, decimal Amount)[] bids)
