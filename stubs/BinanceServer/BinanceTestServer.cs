@@ -91,6 +91,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         Rest("GET", "/api/v3/account", 20, ctx => Signed(ctx, (a, _) => SpotAccount(a)));
         Rest("GET", "/api/v3/openOrders", 6, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "spot", false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)SpotOrder(o)).ToArray())));
         Rest("GET", "/api/v3/order", 4, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.QueryOrder(a, "spot", p))));
+        Rest("GET", "/api/v3/myTrades", 10, ctx => Signed(ctx, (a, p) => AccountTrades(a, "spot", p)));
         // The referral check: a user is new while the account has placed no order; this server has no broker
         // agreements, so no rebate works.
         Rest("GET", "/sapi/v1/apiReferral/ifNewUser", 1, ctx => Signed(ctx, (a, p) => new JsonObject

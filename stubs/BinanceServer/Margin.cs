@@ -42,14 +42,17 @@ public sealed partial class BinanceTestServer
         Rest("POST", "/sapi/v1/margin/loan", 100, ctx => Signed(ctx, (a, p) => Transaction(p, (asset, amount) => Trading.Borrow(a, asset, amount))));
         Rest("POST", "/sapi/v1/margin/repay", 100, ctx => Signed(ctx, (a, p) => Transaction(p, (asset, amount) => Trading.Repay(a, asset, amount))));
         Rest("GET", "/sapi/v1/margin/allOrders", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.History(a, MarginMarket, p, false).Select(o => (JsonNode)MarginOrder(o)).ToArray())));
-        Rest("GET", "/sapi/v1/margin/myTrades", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.History(a, MarginMarket, p, true).Select(o => (JsonNode)new JsonObject
-        {
-            ["symbol"] = o.Symbol, ["id"] = o.OrderId, ["orderId"] = o.OrderId, ["price"] = D(o.QuoteQuantity / o.ExecutedQuantity),
-            ["qty"] = D(o.ExecutedQuantity), ["quoteQty"] = D(o.QuoteQuantity), ["commission"] = "0", ["commissionAsset"] = Trading.GetSymbol(o.Symbol).QuoteAsset,
-            ["time"] = o.UpdateTime, ["isBuyer"] = o.Side == "BUY", ["isMaker"] = false, ["isBestMatch"] = true, ["isIsolated"] = false,
-        }).ToArray())));
+        Rest("GET", "/sapi/v1/margin/myTrades", 10, ctx => Signed(ctx, (a, p) => AccountTrades(a, MarginMarket, p)));
         Rest("DELETE", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.CancelOrder(a, MarginMarket, p, Now, false))));
     }
+
+    /// <summary>The account's fills on a market (one per filled order, at its average price), as myTrades lists them.</summary>
+    private JsonArray AccountTrades(Account a, string market, Dictionary<string, string> p) => new(Trading.History(a, market, p, true).Select(o => (JsonNode)new JsonObject
+    {
+        ["symbol"] = o.Symbol, ["id"] = o.OrderId, ["orderId"] = o.OrderId, ["price"] = D(o.QuoteQuantity / o.ExecutedQuantity),
+        ["qty"] = D(o.ExecutedQuantity), ["quoteQty"] = D(o.QuoteQuantity), ["commission"] = "0", ["commissionAsset"] = Trading.GetSymbol(o.Symbol).QuoteAsset,
+        ["time"] = o.UpdateTime, ["isBuyer"] = o.Side == "BUY", ["isMaker"] = false, ["isBestMatch"] = true, ["isIsolated"] = false,
+    }).ToArray());
 
     /// <summary>A loan or repayment of the cross margin account (the isolated accounts are empty here).</summary>
     private JsonNode Transaction(Dictionary<string, string> p, Action<string, decimal> apply)

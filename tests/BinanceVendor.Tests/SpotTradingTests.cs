@@ -23,10 +23,13 @@ public sealed class SpotTradingTests
     private Connection Trading()
     {
         lock (Gate)
-        {
-            if (trading != null)
-                return trading;
+            return trading ??= Connect(ApiKey, SecretKey);
+    }
 
+    /// <summary>A spot connection of its own account (10000 USDT and 1 BTC at the exchange) with these keys.</summary>
+    private Connection Connect(string ApiKey, string SecretKey)
+    {
+        {
             fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
             낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress;
             var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == "{넁}");
@@ -43,23 +46,42 @@ public sealed class SpotTradingTests
             var connection = Core.Instance.Connections.CreateConnection(info, keys);
             var result = connection.Connect();
             Assert.True(result.Success, result.Message);
-            return trading = connection;
+            return connection;
         }
     }
 
-    // The connection is a multi-vendor: its reports are its spot trading vendor's. The core lists them and Core.GetReport
-    // gives the deposit report with its columns (both fell to the base defaults before: no report types, no report).
+    // The connection is a multi-vendor: its report types and reports are its spot trading vendor's (they fell to the base
+    // defaults: none, null). The transaction report through Core.GetReport lists the account's fill at the exchange (its
+    // settings named as the vendor reads them, its hidden names' markers). On an account of its own, whose fill changes
+    // no other test's balances.
     [Fact]
-    public void The_core_lists_the_spot_reports_and_gets_the_deposit_report()
+    public void The_transaction_report_lists_the_accounts_fill_at_the_exchange()
     {
-        var connection = Trading();
+        var connection = Connect("spot-reporter", "spot-reporter-secret");
+        try
+        {
+            fixture.Server.Trading.TryGetAccount("spot-reporter", out var account);
+            var from = DateTime.UtcNow.AddMinutes(-1);
+            fixture.Server.Trading.NewOrder(account, "spot", new Dictionary<string, string> { ["symbol"] = "BTCUSDT", ["side"] = "BUY", ["type"] = "MARKET", ["quantity"] = "0.01" },
+                DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), false);
+            var type = connection.BusinessObjects.ReportTypes.Single(t => t.Name == "Transaction History");
+            type.Settings = new List<SettingItem>
+            {
+                new SettingItemSymbol("{넌냭}", connection.BusinessObjects.GetSymbol("BTCUSDT")),
+                new SettingItemDateTime("{넌냼}", from),
+                new SettingItemDateTime("{넌넄}", DateTime.UtcNow.AddMinutes(1)),
+            };
 
-        var types = connection.BusinessObjects.ReportTypes;
-        Assert.Equal(new[] { "Trade History", "Transaction History", "Deposit History", "Withdrawal History" }, types.Select(t => t.Name));
-        var report = Core.Instance.GetReport(new ReportRequestParameters { ReportType = types.Single(t => t.Name == "Deposit History") });
+            var report = Core.Instance.GetReport(new ReportRequestParameters { ReportType = type, Progress = new Progress<float>() });
 
-        Assert.NotNull(report);
-        Assert.Equal(6, report.Columns.Count);
+            var row = Assert.Single(report.Rows);
+            Assert.Contains("GET /api/v3/myTrades", fixture.Server.Requests);
+            Assert.Equal(0.01, row.Cells[6].Value);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
     }
 
     [Fact]
