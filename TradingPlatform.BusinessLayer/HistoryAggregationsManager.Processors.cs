@@ -26,7 +26,7 @@ public sealed partial class HistoryAggregationsManager
     }
 
     /// <summary>The part processor type that builds the aggregation (found by name, none of its code run), or null.</summary>
-    private static Type FindPartProcessorType(HistoryAggregation aggregation)
+    internal static Type FindPartProcessorType(HistoryAggregation aggregation)
     {
         const string aggregationPrefix = nameof(HistoryAggregation);
         var name = aggregation.GetType().Name;
