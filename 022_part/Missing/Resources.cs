@@ -89,9 +89,13 @@ internal static class Resources
 
     public static string CollateralColumn => "{CollateralColumn}";
 
+    public static string CommaSeparator => "{CommaSeparator}";
+
     public static string ColumnGroup => "{ColumnGroup}";
 
     public static string DefaultAccountId => "{DefaultAccountId}";
+
+    public static string FormatSyntaxForDecimalValue => "{FormatSyntaxForDecimalValue}";
 
     public static string LeverageNumberFormat => "{LeverageNumberFormat}";
 

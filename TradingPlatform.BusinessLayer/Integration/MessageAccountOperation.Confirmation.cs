@@ -3,8 +3,8 @@ namespace TradingPlatform.BusinessLayer.Integration;
 public partial class MessageAccountOperation
 {
     /// <summary>Refreshes the filled-in fields in place (e.g. available amounts).</summary>
-    public Action<IList<SettingItem>> UpdateHandler { get; set; }
+    public AccountOperationUpdateHandler UpdateHandler { get; set; }
 
     /// <summary>The question to confirm before running with the filled-in fields; null runs without asking.</summary>
-    public Func<IList<SettingItem>, string> BuildConfirmationHandler { get; set; }
+    public AccountOperationConfirmationHandler BuildConfirmationHandler { get; set; }
 }

@@ -10,5 +10,5 @@ public partial class MessageAccountOperation
     public IList<SettingItem> Settings { get; set; }
 
     /// <summary>Runs the operation with the filled-in fields.</summary>
-    public Action<IList<SettingItem>> ExecuteHandler { get; set; }
+    public AccountOperationExecuteHandler ExecuteHandler { get; set; }
 }

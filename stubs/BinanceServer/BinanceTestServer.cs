@@ -1,4 +1,4 @@
-// Stands in for the exchange's REST API (/api/v3, /papi/v1; /fapi, /dapi, /sapi margin in their own files) and its
+// Stands in for the exchange's REST API (/api/v3, /papi/v1, wallet transfers; /fapi, /dapi, /sapi margin in their own files) and its
 // WebSocket servers (combined market streams at /stream, the user-data WebSocket API at /ws-api/v3) for tests. Listens on 127.0.0.1 on a free
 // port only. Signed calls are checked like the exchange checks them: API key header, HMAC-SHA256 of the
 // query before "&signature=", timestamp inside recvWindow. Each reply carries the used request weight of
@@ -100,6 +100,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
             ["ifNewUser"] = Trading.OrderCount(a) == 0,
             ["referrerId"] = 0,
         }));
+
+        Rest("POST", "/sapi/v1/futures/transfer", 1, ctx => Signed(ctx, (a, p) => new JsonObject { ["tranId"] = Trading.Transfer(a, p) }));
 
         // ---- portfolio margin, COIN-M (signed) ----
         Rest("POST", "/papi/v1/cm/order", 1, ctx => Signed(ctx, (a, p) => CmOrder(Trading.NewOrder(a, "cm", p, Now, false))));

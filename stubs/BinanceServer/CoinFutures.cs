@@ -127,8 +127,9 @@ public sealed partial class BinanceTestServer
 
     private Balance CoinWallet(Account account, SymbolInfo s)
     {
-        if (!account.Balances.TryGetValue(s.BaseAsset, out var wallet))
-            account.Balances[s.BaseAsset] = wallet = new Balance();
+        var balances = account.Wallet(CmMarket);
+        if (!balances.TryGetValue(s.BaseAsset, out var wallet))
+            balances[s.BaseAsset] = wallet = new Balance();
         return wallet;
     }
 

@@ -1,6 +1,7 @@
 // Stand-in for the exchange's accounts and order handling (replacement server for tests): per API
 // key balances and orders; MARKET orders and crossing LIMIT orders fill at the best price, other
-// LIMIT orders rest and lock their funds; conditional (strategy) orders are kept apart.
+// LIMIT orders rest and lock their funds; conditional (strategy) orders are kept apart;
+// transfers between the spot wallet and the futures wallets an account may keep apart.
 namespace BinanceServer;
 
 public sealed class ServerOrder
@@ -39,6 +40,12 @@ public sealed class Account
     public string SecretKey { get; init; }
     public Dictionary<string, Balance> Balances { get; } = new(StringComparer.Ordinal);
     public List<ServerOrder> Orders { get; } = [];
+
+    /// <summary>The futures wallets ("um", "dapi") an account keeps apart from Balances, its spot wallet; a market without
+    /// one of its own trades on Balances.</summary>
+    public Dictionary<string, Dictionary<string, Balance>> FuturesWallets { get; } = new(StringComparer.Ordinal);
+
+    public Dictionary<string, Balance> Wallet(string market) => FuturesWallets.TryGetValue(market, out var wallet) ? wallet : Balances;
 }
 
 public sealed class ApiError(int httpStatus, int code, string message) : Exception(message)
@@ -264,6 +271,32 @@ public sealed class TradingState
         {
             var b = GetBalance(account, s.BaseAsset);
             b.Locked -= order.Quantity; b.Free += order.Quantity;
+        }
+    }
+
+    /// <summary>
+    /// A transfer between the spot wallet and a futures wallet (/sapi/v1/futures/transfer; type 1 spot to USDT-M, 2 back,
+    /// 3 spot to COIN-M, 4 back): the wallet it leaves must hold the amount free. Gives the transfer's id.
+    /// </summary>
+    public long Transfer(Account account, IDictionary<string, string> p)
+    {
+        var asset = Get(p, "asset") ?? throw new ApiError(400, -1102, "Mandatory parameter 'asset' was not sent, was empty/null, or malformed.");
+        var amount = Dec(p, "amount") is { } a && a > 0 ? a : throw new ApiError(400, -1102, "Mandatory parameter 'amount' was not sent, was empty/null, or malformed.");
+        var (from, to) = Get(p, "type") switch
+        {
+            "1" => ("spot", "um"), "2" => ("um", "spot"), "3" => ("spot", "dapi"), "4" => ("dapi", "spot"),
+            _ => throw new ApiError(400, -1100, "Illegal characters found in parameter 'type'."),
+        };
+        lock (locker)
+        {
+            if (!account.Wallet(from).TryGetValue(asset, out var source) || source.Free < amount)
+                throw new ApiError(400, -5013, "Asset transfer failed: insufficient balance");
+            source.Free -= amount;
+            var wallet = account.Wallet(to);
+            if (!wallet.TryGetValue(asset, out var target))
+                wallet[asset] = target = new Balance();
+            target.Free += amount;
+            return ++nextOrderId;
         }
     }
 

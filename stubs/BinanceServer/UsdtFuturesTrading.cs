@@ -156,8 +156,9 @@ public sealed partial class BinanceTestServer
 
     private Balance Wallet(Account account)
     {
-        if (!account.Balances.TryGetValue("USDT", out var wallet))
-            account.Balances["USDT"] = wallet = new Balance();
+        var balances = account.Wallet(UmMarket);
+        if (!balances.TryGetValue("USDT", out var wallet))
+            balances["USDT"] = wallet = new Balance();
         return wallet;
     }
 

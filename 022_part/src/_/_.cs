@@ -102,12 +102,10 @@ namespace 낗
 				{
 					return ConnectionResult.CreateCancelled(a.co.낰());
 				}
-#if BINANCE_ACCOUNT_OPERATIONS
 				if (!base.Context.ConnectionSettings.IsPortfolioMargin)
 				{
 					this.accountOperationHandler = new 낙.낙냌(base.Context, new Action<Message>(this.PushMessage));
 				}
-#endif
 			}
 			connectingProgress.Report(a.co.넌낭());
 			this.AccountStreamProcessor.낒(cancellationToken);
@@ -285,7 +283,6 @@ namespace 낗
 			select Factory.낭(r)).ToList<MessageOrderHistory>();
 		}
 
-#if BINANCE_ACCOUNT_OPERATIONS // 022: the wallet transfer operation (낙냌, __.5.cs) stands on absent helpers; see the csproj
 		public override IList<MessageAccountOperation> GetAccountOperations(CancellationToken token)
 		{
 			if (base.Context.Settings.IsTestnet || this.accountOperationHandler == null)
@@ -343,7 +340,6 @@ namespace 낗
 				}
 			};
 		}
-#endif
 
 		/// <summary>
 		/// Also replaces the whole order cache with the exchange snapshot. An API error throws so
@@ -1530,9 +1526,7 @@ namespace 낗
 			return result;
 		}
 
-#if BINANCE_ACCOUNT_OPERATIONS
 		private 낙.낙냌 accountOperationHandler;
-#endif
 
 		private readonly HashSet<OrderEvent> recentOrderEvents;
 

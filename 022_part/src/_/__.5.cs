@@ -91,7 +91,7 @@ namespace 낙
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
 				// Each wallet kind has its own endpoint and limiter rules, but all share the
 				// MarginIP rule alongside their own.
-				binanceClientConfig.BaseRestEndpoint = a.co.낢();
+				binanceClientConfig.BaseRestEndpoint = 낙냌.SpotRestEndpoint;
 				binanceClientConfig.UtcDateTimeFunc = () => 낙냌.GetUtcNow();
 				return new BinanceSpotTradingClient(binanceClientConfig, BinanceApiLimiter.Create(a.co.냎냋(), new BinanceApiLimitsRule[2]
 				{
@@ -111,7 +111,7 @@ namespace 낙
 			private protected override IBinanceTradingClient CreateClient(낙낱 vendor)
 			{
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
-				binanceClientConfig.BaseRestEndpoint = a.co.냎낟();
+				binanceClientConfig.BaseRestEndpoint = 낙냌.UsdtFuturesRestEndpoint;
 				binanceClientConfig.UtcDateTimeFunc = () => 낙냌.GetUtcNow();
 				return new BinanceUsdtMFuturesTradingClient(binanceClientConfig, BinanceApiLimiter.Create(a.co.냎냆(), new BinanceApiLimitsRule[2]
 				{
@@ -131,7 +131,7 @@ namespace 낙
 			private protected override IBinanceTradingClient CreateClient(낙낱 vendor)
 			{
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
-				binanceClientConfig.BaseRestEndpoint = a.co.냎냘();
+				binanceClientConfig.BaseRestEndpoint = 낙냌.CoinFuturesRestEndpoint;
 				binanceClientConfig.UtcDateTimeFunc = () => 낙냌.GetUtcNow();
 				return new BinanceCoinMFuturesTradingClient(binanceClientConfig, BinanceApiLimiter.Create(a.co.냎날(), new BinanceApiLimitsRule[2]
 				{
@@ -140,6 +140,15 @@ namespace 낙
 				}), vendor.Logger);
 			}
 		}
+
+		/// <summary>
+		/// The wallets' hosts (hidden strings); a run can point the transfer at another server here.
+		/// </summary>
+		internal static string SpotRestEndpoint { get; set; } = a.co.낢();
+
+		internal static string UsdtFuturesRestEndpoint { get; set; } = a.co.냎낟();
+
+		internal static string CoinFuturesRestEndpoint { get; set; } = a.co.냎냘();
 
 		private readonly 낙낱 _vendor;
 
