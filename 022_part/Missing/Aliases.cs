@@ -30,3 +30,10 @@ global using AccountMessageContext = 낙.낙낱;
 // notional value over the price: the margin in coin).
 global using BalanceCalculatorFactory = 낙.BalanceCalculatorFactory;
 global using 낗넎 = BinanceVendor.BalanceCalculators.UmCurrent.UmCurrentBalanceCalculator;
+// 022 futures account calculators: the calculation service (_.3.cs) under the names the futures trading vendor and the
+// calculators give it, its order margin request under theirs, and the COIN-M builder's calculator 낗낙.
+global using 낙낞 = 낙.IBinanceCalculationService;
+global using BinanceAccountCalculator = 낙.IBinanceCalculationService;
+global using 낙낮 = BinanceVendor.Trading.OrderMarginRequest;
+global using BinanceOrderPreview = BinanceVendor.Trading.OrderMarginRequest;
+global using 낗낙 = 낙.CoinMarginedMarginCalculator;

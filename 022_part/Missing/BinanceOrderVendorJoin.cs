@@ -86,6 +86,3 @@ internal static class BinanceOrderParameters
     /// <summary>The order only reduces (closes) a position.</summary>
     public const 낙.낙낖 ReduceOnly = 낙.낙낖.낒냰낲;
 }
-
-/// <summary>An order about to be placed, as the margin preview sees it (written from BinanceOrderVendor.GetOrderMargin).</summary>
-internal record BinanceOrderPreview(string SymbolId, Side Side, double Quantity, double MarkPrice, double Price, int Leverage);

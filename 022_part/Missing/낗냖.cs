@@ -175,7 +175,7 @@ internal class 낗냖 : 낗납
             Context = this.낒냺냻,
             Factory = this.낒냺냁,
             SymbolVendor = this.낒냺낔,
-            AccountCalculator = new global::BinanceVendor.BinanceAccountCalculator(this.낒냺냻),
+            AccountCalculator = new global::BinanceVendor.BalanceCalculators.UmDelivery.DeliveryMarginCalculator(),
             BalanceCalculatorFactory = (symbol, account) => new 낙.FuturesBalanceCalculator(this.낒냺냻),
             AccountStreamProcessor = this.낒냺냱,
         };

@@ -61,6 +61,22 @@ public sealed class UsdtFuturesTradingTests
         Assert.Equal(("BTCUSDT", Side.Buy, 0.5, 29000d), (position.Symbol.Id, position.Side, position.Quantity, position.OpenPrice));
     }
 
+    // Linear contracts (the delivery margin calculator): a buy of 2 BTCUSDT from 29000 to 30000 gains 2 x 1000 (the settlement
+    // asset is a hidden string: its marker).
+    [Fact]
+    public void A_trades_profit_is_the_price_move_times_the_quantity()
+    {
+        var connection = Trading();
+
+        var pnl = Core.Instance.CalculatePnL(new PnLRequestParameters
+        {
+            Account = connection.BusinessObjects.Accounts.Single(), Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Quantity = 2,
+            Side = Side.Buy, OpenPrice = 29000, ClosePrice = 30000,
+        });
+
+        Assert.Equal(("{낒넍}", 2000d), (pnl.NetPnL.AssetID, pnl.NetPnL.Value));
+    }
+
     [Fact]
     public void Places_and_cancels_a_futures_limit_order()
     {

@@ -18,7 +18,7 @@ internal class CoinMarginedMarginCalculator : 낙낞
 	/// <summary>
 	/// Рассчитывает PnL для инструмента.
 	/// </summary>
-	public double 낿(Side side, double side4, double quantity, double markPrice, double orderPrice)
+	public double Calculate(Side side, double side4, double quantity, double markPrice, double orderPrice)
 	{
 		// Side = Buy ? +1 : -1
 		return (side == Side.Buy ? +1 : -1) * side4 * quantity * (1 / markPrice - 1 / orderPrice);
@@ -27,18 +27,18 @@ internal class CoinMarginedMarginCalculator : 낙낞
 	/// <summary>
 	/// Возвращает базовый актив для заданного инструмента.
 	/// </summary>
-	public string 낿(BinanceSymbol symbol) => symbol.BaseAsset;
+	public string GetSymbolName(BinanceSymbol symbol) => symbol.BaseAsset;
 
 	/// <summary>
 	/// Рассчитывает сумму в базовом активе, которая будет блокирована.
 	/// </summary>
-	public double 낿(double qty, double cs, double orderPrice, int leverage) =>
+	public double Calculate(double qty, double cs, double orderPrice, int leverage) =>
 		Math.Abs(qty * cs / leverage / orderPrice);
 
 	/// <summary>
 	/// Вычисляет неиспользуемую маржу для COIN-маржинируемого фьючерса.
 	/// </summary>
-	public double 낿(낙낮 context)
+	public double Calculate(낙낮 context)
 	{
 		BinanceSymbol symbol;
 		// An unknown symbol yields NaN instead of throwing.

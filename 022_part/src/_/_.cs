@@ -70,7 +70,7 @@ namespace 낗
 				return ConnectionResult.CreateCancelled(a.co.낰());
 			}
 			ConnectionResult connectionResult = base.Connect(parameters);
-			if (connectionResult.State != ConnectionState.Connected)
+			if (connectionResult.State != TradingPlatform.BusinessLayer.ConnectionState.Connected)
 			{
 				return connectionResult;
 			}

@@ -1,7 +1,3 @@
-using Binance.API.Csharp.Client;
-using Binance.API.Csharp.Client.Models.Enums;
-using Binance.API.Csharp.Client.Models.UserStream;
-using Binance.API.Csharp.Client.Models.WebSocket;
 using TradingPlatform.BusinessLayer;
 using Newtonsoft.Json;
 using Asset = TradingPlatform.BusinessLayer.Asset;

@@ -12,7 +12,7 @@ internal class DeliveryMarginCalculator : 낙낞
 	/// <summary>
 	/// Расчитывает PnL для инструмента.
 	/// </summary>
-	public double 낿(Side side, double side4, double qty, double orderPrice, double markPrice)
+	public double Calculate(Side side, double side4, double qty, double orderPrice, double markPrice)
 	{
 		// Quantity is not used here. The price difference is scaled by side4 alone.
 		return (side == Side.Buy ? markPrice - orderPrice : orderPrice - markPrice) * side4;
@@ -21,19 +21,19 @@ internal class DeliveryMarginCalculator : 낙낞
 	/// <summary>
 	/// Возвращает базовый актив для заданного инструмента.
 	/// </summary>
-	public string 낿(BinanceSymbol symbol) => a.co.낒넍();
+	public string GetSymbolName(BinanceSymbol symbol) => a.co.낒넍();
 
 	/// <summary>
 	/// Вычисляет сумму с блокировкой.
 	/// </summary>
-	public double 낿(double qty, double cs, double oprice, int leverage) =>
+	public double Calculate(double qty, double cs, double oprice, int leverage) =>
 		Math.Abs(qty * oprice / leverage);
 
 	/// <summary>
 	/// Рассчитывает неиспользованную маржу для USD-маржинируемых фьючерсов.
 	/// </summary>
 	/// <param name="context">Контекст для выбранного инструмента.</param>
-	public double 낿(낙낮 context)
+	public double Calculate(낙낮 context)
 	{
 		// https://academy.binance.com/en/articles/what-is-an-initial-margin-requirement-and-how-is-it-calculated
 		// https://academy.binance.com/en/articles/what-is-an-unrealized-profit-and-loss-and-how-is-it-calculated
