@@ -1,3 +1,4 @@
+using BinanceVendor;
 using TradingPlatform.BusinessLayer;
 
 /// <summary>The margin vendor's borrow and repay forms: their amount link, and the asset and amount they read.</summary>
@@ -30,5 +31,6 @@ internal static class AccountOperationsHelper
 
     public static string RoundToSignificant(this decimal value, string asset, int digits) => ((double)value).RoundToSignificant(asset, digits);
 
-    public static double ToDoubleOrDefault(this decimal? value, double defaultValue) => value.HasValue ? (double)value.Value : defaultValue;
+    /// <summary>The part's DecimalExtensions.ToDoubleWithNaN under the name the margin vendor calls.</summary>
+    public static double ToDoubleOrDefault(this decimal? value, double defaultValue) => value.ToDoubleWithNaN(defaultValue);
 }

@@ -37,3 +37,5 @@ global using BinanceAccountCalculator = 낙.IBinanceCalculationService;
 global using 낙낮 = BinanceVendor.Trading.OrderMarginRequest;
 global using BinanceOrderPreview = BinanceVendor.Trading.OrderMarginRequest;
 global using 낗낙 = 낙.CoinMarginedMarginCalculator;
+// 022 order books: the part's order book keeper under the name the builders and the futures keeper 낗냬 give it.
+global using 낙냷 = BinanceVendor.Business.BinanceOrderBookProvider;

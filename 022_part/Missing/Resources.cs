@@ -107,9 +107,13 @@ internal static class Resources
 
     public static string MaximumColumn => "{MaximumColumn}";
 
+    public static string PerpetualContractType => "{PerpetualContractType}";
+
     public static string ProfitColumn => "{ProfitColumn}";
 
     public static string RequiredAcuracyAssetId => "{RequiredAcuracyAssetId}";
+
+    public static string SymbolConnector => "{SymbolConnector}";
 
     public static string Usdt => "{Usdt}";
 }

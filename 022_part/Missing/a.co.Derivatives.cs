@@ -218,4 +218,6 @@ internal static partial class co
 
     public static string 냶넎() => "{냶넎}";
     public static string 낒낖() => "{낒낖}";
+
+    public static string 냶냌() => "{냶냌}";
 }

@@ -511,4 +511,6 @@ internal static partial class co
     public static string 넌넏() => "{넌넏}";
 
     public static string 넌넑() => "{넌넑}";
+
+    public static string 낒낡() => "{낒낡}";
 }

@@ -27,7 +27,7 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
     private const int CandlesPerRequest = 1000;
 
     private readonly StreamConnectionManagerConfig config;
-    private readonly ConcurrentDictionary<string, 낙.낙냷> orderBooks = new();
+    private readonly ConcurrentDictionary<string, 낙냷> orderBooks = new();
     private IStreamConnectionManager streamManager;
 
     protected 낗낒(StreamConnectionManagerConfig config)
@@ -48,7 +48,7 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
     public Func<BinanceSymbol, bool> SymbolFiltrationPredicate { get; set; }
 
     /// <summary>Makes the order book keeper of a symbol subscribed for level2.</summary>
-    public Func<낙.낙냷> OrderBookProcessorFactory { get; set; }
+    public Func<낙냷> OrderBookProcessorFactory { get; set; }
 
     public string Id { get; }
 
@@ -93,6 +93,8 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
             this.streamManager = null;
         }
 
+        foreach (var processor in this.orderBooks.Values)
+            processor.Dispose();
         this.orderBooks.Clear();
         if (this.ExternalMarketDataVendor != null)
             this.ExternalMarketDataVendor.NewMessage -= this.OnExternalVendorMessage;
@@ -130,18 +132,24 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
     private protected void 낒(string symbolId, string[] streams)
         => this.streamManager?.Unsubscribe(this, this.ToStreams(symbolId, streams));
 
-    /// <summary>Starts keeping the symbol's order book (level2): the snapshot now, the diffs as they come.</summary>
+    /// <summary>Starts keeping the symbol's order book (level2): the snapshot with the first diff, its messages pushed.</summary>
     private protected void 납(string symbolId)
     {
         var processor = this.OrderBookProcessorFactory?.Invoke();
         if (processor == null)
             return;
 
+        processor.OnMessage += (_, message) => this.PushMessage(message);
+        if (this.orderBooks.TryRemove(symbolId, out var former))
+            former.Dispose();
         this.orderBooks[symbolId] = processor;
-        processor.LoadSnapshot(symbolId, this.Context.ConnectionCancellation);
     }
 
-    private protected void 낷(string symbolId) => this.orderBooks.TryRemove(symbolId, out _);
+    private protected void 낷(string symbolId)
+    {
+        if (this.orderBooks.TryRemove(symbolId, out var processor))
+            processor.Dispose();
+    }
 
     /// <summary>022 futures: a message of the connection's symbols the trading side pushes (symbol info after leverage changes).</summary>
     internal void Push(Message message) => this.PushMessage(message);
@@ -165,7 +173,7 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
                 this.PushMessage(this.Factory.낿(bookTicker, Core.Instance.TimeUtils.DateTimeUtcNow));
                 break;
             case BinanceDiffDepth depth when this.orderBooks.TryGetValue(depth.Symbol, out var processor):
-                processor.Process(depth, this.Context.ConnectionCancellation);
+                processor.ProcessDiffDepth(depth);
                 break;
         }
     }

@@ -115,6 +115,20 @@ internal partial class 낙널
     public virtual Quote 낿(BinanceOrderBookTicker ticker, DateTime time)
         => new(ticker.Symbol, (double)ticker.BidPrice, (double)ticker.BidQuantity, (double)ticker.AskPrice, (double)ticker.AskQuantity, time);
 
+    /// <summary>An order book snapshot as the symbol's whole book (bids and asks best first), for the order book keeper.</summary>
+    public virtual DOMQuote 낒(string symbol, BinanceOrderBook book)
+    {
+        var time = Core.Instance.TimeUtils.DateTimeUtcNow;
+        var dom = new DOMQuote(symbol, time);
+        dom.Bids.AddRange(book.Bids.OrderByDescending(l => l.Key).Select(l => this.낿(QuotePriceType.Bid, symbol, l.Key, l.Value, time)));
+        dom.Asks.AddRange(book.Asks.OrderBy(l => l.Key).Select(l => this.낿(QuotePriceType.Ask, symbol, l.Key, l.Value, time)));
+        return dom;
+    }
+
+    /// <summary>A level of the book, its id the price (size 0 takes the level away).</summary>
+    public virtual Level2Quote 낿(QuotePriceType side, string symbol, decimal price, decimal quantity, DateTime time)
+        => new(side, symbol, price.ToString(CultureInfo.InvariantCulture), (double)price, (double)quantity, time);
+
     /// <summary>A bar of the exchange's candles as a history bar (its left edge is the open time).</summary>
     public virtual HistoryItemBar 낿(BinanceBar bar) => new()
     {

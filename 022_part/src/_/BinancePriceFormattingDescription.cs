@@ -1,5 +1,6 @@
 namespace 낙
 {
+    using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
 
     internal class BinancePriceFormattingDescription : FormattingDescription<long>

@@ -8,7 +8,7 @@ namespace 낗
     internal class 낗냬(
         IBinanceMarketDataClient binanceClient,
         낙.낙낱 vendorContext,
-        낙.낙널 binanceSpotMarketDataClient) : 낙.낙냷(binanceClient, vendorContext, binanceSpotMarketDataClient)
+        낙.낙널 binanceSpotMarketDataClient) : 낙냷(binanceClient, vendorContext, binanceSpotMarketDataClient)
     {
 
         /// <summary>
@@ -16,7 +16,7 @@ namespace 낗
         /// none has been seen yet.
         /// </summary>
         private long lastFinalUpdateId;
-        private protected override void 낿(BinanceDiffDepth update)
+        private protected override void ApplyDiffDepth(BinanceDiffDepth update)
         {
             try
             {
@@ -40,7 +40,7 @@ namespace 낗
                     }
                 }
 
-                낭(update);
+                UpdatePriceLevels(update);
 
                 OrderBook.LastUpdateId = update.FinalUpdateId;
             }
