@@ -37,4 +37,6 @@ public enum AdditionalInfoItemFormatingType
     // 022's account items: text shown as it is; an amount in the asset the item names
     OnlyString = None,
     Asset = AssetAmount,
+    /// <summary>The value as it is (022's portfolio-margin counts).</summary>
+    Normal = None,
 }

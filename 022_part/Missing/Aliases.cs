@@ -39,3 +39,9 @@ global using BinanceOrderPreview = BinanceVendor.Trading.OrderMarginRequest;
 global using 낗낙 = 낙.CoinMarginedMarginCalculator;
 // 022 order books: the part's order book keeper under the name the builders and the futures keeper 낗냬 give it.
 global using 낙냷 = BinanceVendor.Business.BinanceOrderBookProvider;
+// 022 portfolio margin: the COIN-M builder's account worker (on the futures account worker 낙냙), close-order worker and
+// balance calculator (the part's CmCurrentBalanceCalculator: available is the portfolio account's total available balance).
+global using 낙냙 = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
+global using 낗냣 = 낗.PortfolioMarginAccountCreator;
+global using 낗냭 = BinanceVendor.Business.Factories.Workers.BinanceClosePositionOrderWorker;
+global using 낗냤 = BinanceVendor.BalanceCalculators.CmCurrent.CmCurrentBalanceCalculator;

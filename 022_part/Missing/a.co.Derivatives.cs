@@ -220,4 +220,6 @@ internal static partial class co
     public static string 낒낖() => "{낒낖}";
 
     public static string 냶냌() => "{냶냌}";
+
+    public static string 낭냮() => "{낭냮}";
 }

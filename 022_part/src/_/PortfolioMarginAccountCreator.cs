@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Utils;
 using 낙;
 
 namespace 낗
@@ -9,7 +10,7 @@ namespace 낗
     /// Builds the portfolio-margin account record: fixed account-level items, then a group of
     /// wallet and margin items for each asset.
     /// </summary>
-    class PortfolioMarginAccountCreator : 낙.낙냙
+    class PortfolioMarginAccountCreator : 낙냙
     {
         /// <summary>
         /// The name used when the user has set no custom account name.

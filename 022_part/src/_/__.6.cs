@@ -165,15 +165,10 @@ namespace 낗
             // factory behaviour stays the same.
             this.낒냺냁 = new 낗냄(this.낒냺냻)
             {
-#if BINANCE_PORTFOLIO_MARGIN
                 AccountWorker = this.낒냺낵.IsPortfolioMargin ?
                     (IBinanceFactoryWorker<낙.낙낱, MessageAccount>)new 낗냣() :
                     new 낗너(),
                 CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new 낗냭(this.낒냺냻) : new 낙냢(this.낒냺냻),
-#else
-                AccountWorker = new 낗너(),
-                CloseOrderWorker = new 낙냢(this.낒냺냻),
-#endif
             };
 
             return this;
@@ -222,14 +217,10 @@ namespace 낗
 
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {
-#if BINANCE_PORTFOLIO_MARGIN
                 if (!this.낒냺낵.IsPortfolioMargin)
-#endif
                     return new 낗넎(this.낒냺냻);
-#if BINANCE_PORTFOLIO_MARGIN
                 else
                     return new 낗냤(this.낒냺냻, this.낒냺냜.EventsRoute);
-#endif
             }
 
             // Account history is never requested from more than 180 days before now. For example,
