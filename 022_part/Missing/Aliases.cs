@@ -30,3 +30,18 @@ global using AccountMessageContext = 낙.낙낱;
 // notional value over the price: the margin in coin).
 global using BalanceCalculatorFactory = 낙.BalanceCalculatorFactory;
 global using 낗넎 = BinanceVendor.BalanceCalculators.UmCurrent.UmCurrentBalanceCalculator;
+// 022 futures account calculators: the calculation service (_.3.cs) under the names the futures trading vendor and the
+// calculators give it, its order margin request under theirs, and the COIN-M builder's calculator 낗낙.
+global using 낙낞 = 낙.IBinanceCalculationService;
+global using BinanceAccountCalculator = 낙.IBinanceCalculationService;
+global using 낙낮 = BinanceVendor.Trading.OrderMarginRequest;
+global using BinanceOrderPreview = BinanceVendor.Trading.OrderMarginRequest;
+global using 낗낙 = 낙.CoinMarginedMarginCalculator;
+// 022 order books: the part's order book keeper under the name the builders and the futures keeper 낗냬 give it.
+global using 낙냷 = BinanceVendor.Business.BinanceOrderBookProvider;
+// 022 portfolio margin: the COIN-M builder's account worker (on the futures account worker 낙냙), close-order worker and
+// balance calculator (the part's CmCurrentBalanceCalculator: available is the portfolio account's total available balance).
+global using 낙냙 = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
+global using 낗냣 = 낗.PortfolioMarginAccountCreator;
+global using 낗냭 = BinanceVendor.Business.Factories.Workers.BinanceClosePositionOrderWorker;
+global using 낗냤 = BinanceVendor.BalanceCalculators.CmCurrent.CmCurrentBalanceCalculator;

@@ -89,9 +89,13 @@ internal static class Resources
 
     public static string CollateralColumn => "{CollateralColumn}";
 
+    public static string CommaSeparator => "{CommaSeparator}";
+
     public static string ColumnGroup => "{ColumnGroup}";
 
     public static string DefaultAccountId => "{DefaultAccountId}";
+
+    public static string FormatSyntaxForDecimalValue => "{FormatSyntaxForDecimalValue}";
 
     public static string LeverageNumberFormat => "{LeverageNumberFormat}";
 
@@ -103,9 +107,13 @@ internal static class Resources
 
     public static string MaximumColumn => "{MaximumColumn}";
 
+    public static string PerpetualContractType => "{PerpetualContractType}";
+
     public static string ProfitColumn => "{ProfitColumn}";
 
     public static string RequiredAcuracyAssetId => "{RequiredAcuracyAssetId}";
+
+    public static string SymbolConnector => "{SymbolConnector}";
 
     public static string Usdt => "{Usdt}";
 }
