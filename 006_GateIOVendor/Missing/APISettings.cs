@@ -1,6 +1,7 @@
 namespace GateIOVendor
 {
     using System;
+    using global::GateIOVendor.Utils;
 
     /// <summary>
     /// What the wrapper's Connect hands an inner vendor: the environment (mainnet/demo), the market name, the base
@@ -23,18 +24,17 @@ namespace GateIOVendor
 
     /// <summary>
     /// Creates the settings of a connection. The base address the wrapper passes is a resource text (a marker here);
-    /// an absolute http(s) address is used as the REST address, otherwise the part's endpoints (GateIOConsts'
-    /// values; that class is not compiled, it needs the left-out GateIOMapping), held in the static fields below so a
-    /// setting can point the vendor at another server).
+    /// an absolute http(s) address is used as the REST address, otherwise the part's endpoints (Utils.GateIOConsts),
+    /// held in the static fields below so a setting can point the vendor at another server.
     /// </summary>
     internal static class APISettingsFactory
     {
-        public static string RestEndpoint = "https://api.gateio.ws";
-        public static string TestNetRestEndpoint = "https://fx-api-testnet.gateio.ws";
-        public static string SpotWebsocketEndpoint = "wss://api.gateio.ws/ws/v4/";
-        public static string FuturesUsdtWebsocketEndpoint = "wss://fx-ws.gateio.ws/v4/ws/usdt";
-        public static string FuturesBtcWebsocketEndpoint = "wss://fx-ws.gateio.ws/v4/ws/btc";
-        public static string TestNetFuturesWebsocketEndpoint = "wss://fx-ws-testnet.gateio.ws/v4/ws/usdt";
+        public static string RestEndpoint = GateIOConsts.RestEndpoint;
+        public static string TestNetRestEndpoint = GateIOConsts.TestNetRestEndpoint;
+        public static string SpotWebsocketEndpoint = GateIOConsts.SpotWebsocketEndpoint;
+        public static string FuturesUsdtWebsocketEndpoint = GateIOConsts.FuturesUsdtWebsocketEndpoint;
+        public static string FuturesBtcWebsocketEndpoint = GateIOConsts.FuturesBtcWebsocketEndpoint;
+        public static string TestNetFuturesWebsocketEndpoint = GateIOConsts.TestNetFuturesWebsocketEndpoint;
 
         public static APISettings CreatePublic(string environment, string name, string market, string baseUrl, string network = null)
             => Create(environment, name, market, baseUrl, network);

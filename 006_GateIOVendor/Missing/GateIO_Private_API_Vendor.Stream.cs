@@ -4,7 +4,9 @@ namespace GateIOVendor
     using System.Collections.Generic;
     using System.Linq;
     using System.Threading;
+    using global::GateIOVendor.API.Messages;
     using global::GateIOVendor.API.Websocket;
+    using global::GateIOVendor.API.Websocket.Models;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
@@ -54,8 +56,8 @@ namespace GateIOVendor
             switch ((string)message["channel"])
             {
                 case GateIOWebsocketChannels.SpotOrders:
-                    foreach (var o in items)
-                        this.OnOrder(this.CreateSpotOrder(o), (string)o["event"] == "finish", (string)o["finish_as"]);
+                    foreach (var o in items.Select(i => i.ToObject<GateIOSpotOrderStreamPayloadData>()))
+                        this.OnOrder(this.CreateSpotOrder(o), o.Event == GateIOSpotOrderWebSocketResponseEvent.finish, o.FinishAs.ToString());
                     break;
                 case GateIOWebsocketChannels.FuturesOrders:
                     foreach (var o in items)

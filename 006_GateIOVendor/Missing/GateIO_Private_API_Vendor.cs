@@ -8,6 +8,9 @@ namespace GateIOVendor
     using System.Linq;
     using System.Net.Http;
     using System.Threading;
+    using global::GateIOVendor.API;
+    using global::GateIOVendor.API.Messages;
+    using global::GateIOVendor.API.REST.Models;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
@@ -134,21 +137,24 @@ namespace GateIOVendor
         /// product's selling; a contract's account balance in its quoting currency).</summary>
         protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 냎.GateIOBalanceCalculator(this);
 
-        private MessageOpenOrder CreateSpotOrder(JObject o)
+        private MessageOpenOrder CreateSpotOrder(JObject o) => this.CreateSpotOrder(o.ToObject<GateIOSpotOrderStreamPayloadData>());
+
+        /// <summary>A spot order as the exchange answers or pushes it (the part's order payload).</summary>
+        private MessageOpenOrder CreateSpotOrder(GateIOSpotOrderStreamPayloadData o)
         {
-            double amount = D(o["amount"]);
-            return new MessageOpenOrder((string)o["currency_pair"])
+            double left = o.Left == null ? o.Amount : double.Parse(o.Left, NumberStyles.Float, CultureInfo.InvariantCulture);
+            return new MessageOpenOrder(o.SymbolName)
             {
-                OrderId = (string)o["id"],
+                OrderId = o.Id,
                 AccountId = this.AccountId,
-                Side = (string)o["side"] == "sell" ? Side.Sell : Side.Buy,
-                OrderTypeId = (string)o["type"] == "market" ? OrderType.Market : OrderType.Limit,
-                Price = D(o["price"]),
-                TotalQuantity = amount,
-                FilledQuantity = amount - D(o["left"] ?? o["amount"]),
-                TimeInForce = (string)o["time_in_force"] == "ioc" ? TimeInForce.IOC : TimeInForce.GTC,
-                Status = D(o["left"] ?? o["amount"]) < amount ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
-                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)D(o["update_time_ms"] ?? o["create_time_ms"])).UtcDateTime
+                Side = o.Side == GateIOSide.sell ? Side.Sell : Side.Buy,
+                OrderTypeId = o.Type == "market" ? OrderType.Market : OrderType.Limit,
+                Price = o.Price,
+                TotalQuantity = o.Amount,
+                FilledQuantity = o.Amount - left,
+                TimeInForce = o.TimeInForce == GateIOOrderTimeInForce.ioc ? TimeInForce.IOC : TimeInForce.GTC,
+                Status = left < o.Amount ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
+                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds(o.UpdateTimeMS != 0 ? o.UpdateTimeMS : o.CreateTimeMS).UtcDateTime
             };
         }
 
@@ -261,7 +267,7 @@ namespace GateIOVendor
                 ["contract"] = (string)contract.Contract["name"], ["size"] = position.Side == Side.Buy ? -size : size, ["price"] = "0", ["tif"] = "ioc", ["reduce_only"] = true
             };
             var placed = this.Client.Post($"/futures/{contract.Settle}/orders", body, parameters.CancellationToken, out var error);
-            return error != null ? TradingOperationResult.CreateError(parameters.RequestId, error) : TradingOperationResult.CreateSuccess(parameters.RequestId, (string)placed["id"]);
+            return error != null ? TradingOperationResult.CreateError(parameters.RequestId, error) : TradingOperationResult.CreateSuccess(parameters.RequestId, placed.ToObject<GateIOOrderIdResponse>().Id);
         }
 
         /// <summary>

@@ -125,7 +125,7 @@ public sealed partial class GateIOTestServer : LocalServer
     private JsonObject SpotOrder(OrderRow o) => new()
     {
         ["id"] = o.Id, ["currency_pair"] = o.Symbol, ["side"] = o.Side, ["type"] = o.Type, ["price"] = Num(o.Price), ["amount"] = Num(o.Amount),
-        ["left"] = Num(o.Left), ["time_in_force"] = "gtc", ["status"] = o.Open ? "open" : o.FinishAs == "filled" ? "closed" : "cancelled", ["finish_as"] = o.FinishAs,
+        ["left"] = Num(o.Left), ["time_in_force"] = "gtc", ["status"] = o.Open ? "open" : o.FinishAs == "filled" ? "closed" : "cancelled", ["finish_as"] = o.FinishAs ?? "open",
         ["create_time_ms"] = o.Created.ToUnixTimeMilliseconds(), ["update_time_ms"] = o.Updated.ToUnixTimeMilliseconds()
     };
 

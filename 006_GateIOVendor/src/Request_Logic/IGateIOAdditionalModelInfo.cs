@@ -15,5 +15,5 @@ interface IGateIOAdditionalModelInfo
 	/// <summary>
 	/// Spot or Futures; the value tells consumers which market this instrument belongs to.
 	/// </summary>
-	GateIOVendor.API.GateIOInstrumentType InstrumentType { get; }
+	global::GateIOVendor.API.GateIOInstrumentType InstrumentType { get; }
 }

@@ -14,7 +14,7 @@ interface IGateIOLimitParam
 	/// <summary>
 	/// Only a getter, so the symbol type cannot be changed through this interface.
 	/// </summary>
-	GateIOVendor.API.GateIOInstrumentType SymbolType { get; }
+	global::GateIOVendor.API.GateIOInstrumentType SymbolType { get; }
 
 	string InstrumentId { get; }
 }

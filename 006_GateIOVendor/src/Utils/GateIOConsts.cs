@@ -52,7 +52,8 @@ internal class GateIOConsts
 
 
     /// <summary>
-    /// Derived from the period map, so adding a map entry extends this list automatically.
+    /// The periods of GateIOMapping's period map (that class is left out of the build: it needs the private client's
+    /// absent order type), from one minute up to one month.
     /// </summary>
-    public static Period[] AllowedPeriods => GateIOMapping.GetAllowedPeriods();
+    public static Period[] AllowedPeriods => new[] { Period.MIN1, Period.MIN5, Period.MIN15, Period.MIN30, Period.HOUR1, Period.HOUR4, Period.DAY1, Period.MONTH1 };
 }

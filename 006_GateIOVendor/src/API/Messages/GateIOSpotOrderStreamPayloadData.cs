@@ -3,9 +3,9 @@ namespace GateIOVendor.API.Messages
     using System;
     using TradingPlatform.BusinessLayer;
     using Newtonsoft.Json;
-    using GateIOVendor.API;
-    using GateIOVendor.API.Websocket.Models;
-    using GateIOVendor.API.REST.Models;
+    using global::GateIOVendor.API;
+    using global::GateIOVendor.API.Websocket.Models;
+    using global::GateIOVendor.API.REST.Models;
 
     /// <summary>
     /// Order stream payload deserialized by Newtonsoft.Json from the spot order channel; every

@@ -1,4 +1,3 @@
-using GateIOVendor.API.REST.JsonConverters;
 using Newtonsoft.Json;
 
 namespace GateIOVendor.API.REST.Models
