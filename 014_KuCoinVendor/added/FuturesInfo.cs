@@ -1,3 +1,6 @@
+global using IFundingRateInfo = KuCoinVendor.Internal.IFundingInfo;
+global using ILeverageInfo = KuCoinVendor.Internal.ILeverageInfo;
+
 namespace KuCoinVendor.Api
 {
     /// <summary>The kind of a futures-market symbol (FuturesContract decides it from its expiry).</summary>
@@ -8,19 +11,15 @@ namespace KuCoinVendor.Api
         Index,
         PremiumIndex
     }
+}
 
-    /// <summary>Funding details a contract gives the platform (FuturesContract).</summary>
-    internal interface IFundingRateInfo
+namespace KuCoinVendor
+{
+    /// <summary>
+    /// What the part's IAccountSnapshotLoader (Internal/CJ.2.cs) loads: nothing in the build loads one, so it holds no
+    /// members.
+    /// </summary>
+    internal class AccountSnapshot
     {
-        double? FundingRate { get; }
-        System.DateTime? NextFundingTime { get; }
-        bool IsValid { get; }
-    }
-
-    /// <summary>Leverage of a contract: the maximum may be unknown, the current one always has a value.</summary>
-    internal interface ILeverageInfo
-    {
-        int? MaxLeverage { get; }
-        int CurrentLeverage { get; }
     }
 }

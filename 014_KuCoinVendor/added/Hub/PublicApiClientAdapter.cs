@@ -9,6 +9,8 @@ namespace KuCoinVendor.Hub
     using ConnectionInfo = global::KuCoinVendor.Api.Models.ConnectionInfo;
     using global::KuCoinVendor.API.SpotExchange.Models;
     using global::KuCoinVendor.Api;
+    using global::KuCoinVendor.Api.Common;
+    using global::KuCoinVendor.Api.Models;
     using global::KuCoinVendor.Futures;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
@@ -258,10 +260,11 @@ namespace KuCoinVendor.Hub
                     break;
                 case "/market/match":
                 {
-                    // The trade time is in nanoseconds.
-                    var last = new Last(symbol, (double)data["price"], (double)data["size"], FromMs((long)data["time"] / 1_000_000))
+                    // The part's fill model (its time in nanoseconds).
+                    var fill = data.ToObject<OrderFill>();
+                    var last = new Last(symbol, fill.Price.GetValueOrDefault(), fill.Size.GetValueOrDefault(), fill.Time)
                     {
-                        AggressorFlag = (string)data["side"] == "buy" ? AggressorFlag.Buy : AggressorFlag.Sell
+                        AggressorFlag = fill.Side == OrderSide.Buy ? AggressorFlag.Buy : AggressorFlag.Sell
                     };
                     this.PushMessage(last);
                     break;

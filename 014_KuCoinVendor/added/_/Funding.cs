@@ -2,7 +2,7 @@ namespace 냬
 {
     /// <summary>A funding record (the contract, DerivativeFundingRate, FundingData): what the funding poller and watcher
     /// hand on; the contract's own funding interface.</summary>
-    internal interface 냬냊 : global::KuCoinVendor.Api.IFundingRateInfo
+    internal interface 냬냊 : global::KuCoinVendor.Internal.IFundingInfo
     {
     }
 

@@ -43,6 +43,6 @@ namespace KuCoinVendor.Internal
         /// reload asks for fresh data rather than a held snapshot; errors come back through the out
         /// parameter.
         /// </summary>
-        KuCoinVendor.AccountSnapshot LoadSnapshot(System.Threading.CancellationToken ct, bool reload, out string error);
+        global::KuCoinVendor.AccountSnapshot LoadSnapshot(System.Threading.CancellationToken ct, bool reload, out string error);
     }
 }
