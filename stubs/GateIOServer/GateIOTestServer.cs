@@ -1,5 +1,5 @@
 // Stands in for the Gate.io exchange: the APIv4 REST routes the 006 vendor calls (spot currency pairs, time,
-// candlesticks and trades; futures contracts and candlesticks; signed spot and futures accounts, open and finished orders,
+// candlesticks and trades; the held futures contracts of each settle (usdt, btc) and candlesticks; signed spot and futures accounts, open and finished orders,
 // placing, amending and cancelling spot and USDT-settled futures orders) and the v4 WebSocket streams (subscribe/unsubscribe of channels, "update" pushes) on 127.0.0.1.
 // Signed requests are checked as the exchange documents them: KEY, Timestamp and
 // SIGN = hex(HMAC-SHA512(secret, METHOD\n/api/v4/path\nquery\nhex(SHA512(body))\ntimestamp)).
@@ -26,7 +26,8 @@ public sealed partial class GateIOTestServer : LocalServer
     }
 
     private readonly string apiKey, secret;
-    private readonly List<JsonObject> pairs = new(), contracts = new(), spotCandles = new(), spotTrades = new();
+    private readonly List<JsonObject> pairs = new(), spotCandles = new(), spotTrades = new();
+    private readonly List<(string Settle, JsonObject Contract)> contracts = new();
     private readonly ConcurrentDictionary<string, (double Available, double Locked)> spotAccounts = new();
     private readonly ConcurrentDictionary<string, OrderRow> orders = new();
     private readonly ConcurrentDictionary<WebSocketSession, ConcurrentDictionary<string, byte>> subscriptions = new();
@@ -50,9 +51,10 @@ public sealed partial class GateIOTestServer : LocalServer
         lock (pairs) pairs.Add(new JsonObject { ["id"] = id, ["base"] = @base, ["quote"] = quote, ["precision"] = precision, ["amount_precision"] = amountPrecision, ["min_base_amount"] = Num(minBase), ["trade_status"] = "tradable" });
     }
 
-    public void AddContract(string name, double multiplier, double priceRound)
+    /// <summary>Holds a perpetual contract of a settle currency ("usdt" or "btc").</summary>
+    public void AddContract(string name, double multiplier, double priceRound, string settle = "usdt")
     {
-        lock (contracts) contracts.Add(new JsonObject { ["name"] = name, ["quanto_multiplier"] = Num(multiplier), ["order_price_round"] = Num(priceRound), ["order_size_min"] = 1, ["order_size_max"] = 1000000, ["in_delisting"] = false });
+        lock (contracts) contracts.Add((settle, new JsonObject { ["name"] = name, ["quanto_multiplier"] = Num(multiplier), ["order_price_round"] = Num(priceRound), ["order_size_min"] = 1, ["order_size_max"] = 1000000, ["in_delisting"] = false }));
     }
 
     public void AddSpotCandle(string pair, string interval, DateTime time, double open, double high, double low, double close, double volume)
@@ -141,9 +143,11 @@ public sealed partial class GateIOTestServer : LocalServer
             case ("GET", "/spot/currency_pairs"):
                 lock (pairs) return Ok(new JsonArray(pairs.Select(p => p.DeepClone()).ToArray()));
             case ("GET", "/futures/usdt/contracts"):
-                lock (contracts) return Ok(new JsonArray(contracts.Select(c => c.DeepClone()).ToArray()));
             case ("GET", "/futures/btc/contracts"):
-                return Ok(new JsonArray());
+            {
+                string settle = path.Split('/')[2];
+                lock (contracts) return Ok(new JsonArray(contracts.Where(c => c.Settle == settle).Select(c => c.Contract.DeepClone()).ToArray()));
+            }
             case ("GET", "/spot/candlesticks"):
             {
                 long from = long.Parse(q.GetValueOrDefault("from", "0")), to = long.Parse(q.GetValueOrDefault("to", long.MaxValue.ToString()));
@@ -200,7 +204,7 @@ public sealed partial class GateIOTestServer : LocalServer
                 var b = JsonNode.Parse(r.Body);
                 string contract = (string)b["contract"];
                 bool known;
-                lock (contracts) known = contracts.Any(c => (string)c["name"] == contract);
+                lock (contracts) known = contracts.Any(c => c.Settle == "usdt" && (string)c.Contract["name"] == contract);
                 if (!known)
                     return Fail(400, "CONTRACT_NOT_FOUND", "Contract not found " + contract);
                 // A futures size is whole contracts, negative to sell; price "0" is a market order, filled at once at the

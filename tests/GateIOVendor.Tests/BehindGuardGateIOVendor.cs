@@ -51,7 +51,7 @@ public sealed class BehindGuardGateIOVendor : Vendor
         string key = settings.GetValue<string>(new[] { API_KEY });
         if (string.IsNullOrEmpty(key))
         {
-            var publicSettings = Products(APISettingsFactory.CreatePublic(Resources.Mainnet, string.Empty, Resources.Market, Resources.BaseUrl));
+            var publicSettings = Products(APISettingsFactory.CreatePublic(Resources.Mainnet, string.Empty, Resources.Market, Resources.BaseUrl), true);
             this.vendor = new GateIO_Public_API_Vendor(new GateIO_Public_API_Client(publicSettings));
         }
         else
@@ -65,7 +65,7 @@ public sealed class BehindGuardGateIOVendor : Vendor
             }
             else
             {
-                var privateSettings = Products(APISettingsFactory.CreatePrivate(Resources.Mainnet, string.Empty, Resources.Market, Resources.BaseUrl));
+                var privateSettings = Products(APISettingsFactory.CreatePrivate(Resources.Mainnet, string.Empty, Resources.Market, Resources.BaseUrl), false);
                 this.vendor = new GateIO_Private_API_Vendor(new PrivateAPISettings(key, secret, passphrase, privateSettings));
             }
         }
@@ -74,12 +74,13 @@ public sealed class BehindGuardGateIOVendor : Vendor
         return this.vendor.Connect(parameters);
     }
 
-    /// <summary>The wrapper's product switches as set here: spot and USDT-settled futures on, BTC-settled off.</summary>
-    private static APISettings Products(APISettings settings)
+    /// <summary>The wrapper's product switches as set here: spot and USDT-settled futures on, BTC-settled on for the
+    /// public connection only (the stand-in keeps USDT-settled accounts only).</summary>
+    private static APISettings Products(APISettings settings, bool btcFutures)
     {
         settings.Products.UseSpot = true;
         settings.Products.UseUSDTFutures = true;
-        settings.Products.UseBTCFutures = false;
+        settings.Products.UseBTCFutures = btcFutures;
         return settings;
     }
 

@@ -4,7 +4,7 @@ using TradingPlatform.BusinessLayer;
 namespace GateIOVendor.Tests;
 
 /// <summary>
-/// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, the BTC_USDT perpetual, minute candles and trades
+/// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, the BTC_USDT perpetual, the BTC-settled BTC_USD perpetual, minute candles and trades
 /// of BTC_USDT, USDT and BTC spot balances), the part's endpoints pointed at it, the core initialized from the output
 /// folder, and two connected connections: public (Autodetect) and private (Real, keyed).
 /// </summary>
@@ -26,6 +26,7 @@ public sealed class GateIOFixture : IDisposable
         Server.AddPair("BTC_USDT", "BTC", "USDT", 1, 4, 0.0001);
         Server.AddPair("ETH_USDT", "ETH", "USDT", 2, 3, 0.001);
         Server.AddContract("BTC_USDT", 0.0001, 0.1);
+        Server.AddContract("BTC_USD", 0, 0.1, "btc");
         Server.AddSpotCandle("BTC_USDT", "1m", HistoryStart, 100, 106, 99, 105, 3);
         Server.AddSpotCandle("BTC_USDT", "1m", HistoryStart.AddMinutes(1), 105, 105, 102, 103, 1);
         Server.AddSpotTrade("BTC_USDT", HistoryStart.AddSeconds(10), 100, 1, "buy");

@@ -22,6 +22,15 @@ public sealed class GateIOVendorTests
     }
 
     [Fact]
+    public void PublicConnection_ListsBtcSettledContracts()
+    {
+        // An inverse contract: no quanto multiplier, so one contract a lot.
+        var inverse = fixture.Public.BusinessObjects.GetSymbol("BTC_USD.btc");
+        Assert.NotNull(inverse);
+        Assert.Equal((SymbolType.Swap, 0.1, 1d), (inverse.SymbolType, inverse.TickSize, inverse.LotSize));
+    }
+
+    [Fact]
     public void SubscribedPairReceivesBookTickerTradesAndBook()
     {
         var eth = fixture.Public.BusinessObjects.GetSymbol("ETH_USDT");
