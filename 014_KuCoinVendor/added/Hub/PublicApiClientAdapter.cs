@@ -259,8 +259,9 @@ namespace KuCoinVendor.Hub
                     this.PushMessage(new Quote(symbol, (double)data["bestBid"], (double)data["bestBidSize"], (double)data["bestAsk"], (double)data["bestAskSize"], FromMs((long)data["time"])));
                     break;
                 case "/market/match":
+                case "/contractMarket/execution":
                 {
-                    // The part's fill model (its time in nanoseconds).
+                    // The part's fill model (spot time, futures ts, both in nanoseconds).
                     var fill = data.ToObject<OrderFill>();
                     var last = new Last(symbol, fill.Price.GetValueOrDefault(), fill.Size.GetValueOrDefault(), fill.Time)
                     {
@@ -272,12 +273,6 @@ namespace KuCoinVendor.Hub
                 case "/contractMarket/tickerV2":
                     // Futures feed times are in nanoseconds.
                     this.PushMessage(new Quote(symbol, (double)data["bestBidPrice"], (double)data["bestBidSize"], (double)data["bestAskPrice"], (double)data["bestAskSize"], FromMs((long)data["ts"] / 1_000_000)));
-                    break;
-                case "/contractMarket/execution":
-                    this.PushMessage(new Last(symbol, (double)data["price"], (double)data["size"], FromMs((long)data["ts"] / 1_000_000))
-                    {
-                        AggressorFlag = (string)data["side"] == "buy" ? AggressorFlag.Buy : AggressorFlag.Sell
-                    });
                     break;
                 case "/spotMarket/level2Depth5":
                 case "/contractMarket/level2Depth5":
