@@ -73,41 +73,7 @@ namespace Clients
         public string Name { get; set; }
     }
 
-    internal class CandleItem
-    {
-        [JsonProperty("t")] public long T { get; set; }
-        [JsonProperty("o")] public double O { get; set; }
-        [JsonProperty("h")] public double H { get; set; }
-        [JsonProperty("l")] public double L { get; set; }
-        [JsonProperty("c")] public double C { get; set; }
-        [JsonProperty("v")] public double V { get; set; }
-    }
-
     internal class RestTrade : CryptoComTrade { }
 
     internal class RestTicker : CryptoComTicker { }
-}
-
-namespace CryptoComVendor.API.Objects.Common
-{
-    /// <summary>A book level as the exchange sends it: [price, quantity, number of orders].</summary>
-    [JsonConverter(typeof(CryptoComOrderBookEntryConverter))]
-    internal class CryptoComOrderBookEntry
-    {
-        public double Price { get; set; }
-        public double Quantity { get; set; }
-        public int Count { get; set; }
-    }
-
-    internal class CryptoComOrderBookEntryConverter : JsonConverter<CryptoComOrderBookEntry>
-    {
-        public override CryptoComOrderBookEntry ReadJson(JsonReader reader, Type objectType, CryptoComOrderBookEntry existingValue, bool hasExistingValue, JsonSerializer serializer)
-        {
-            var a = Newtonsoft.Json.Linq.JArray.Load(reader);
-            return new CryptoComOrderBookEntry { Price = (double)a[0], Quantity = (double)a[1], Count = a.Count > 2 ? (int)a[2] : 0 };
-        }
-
-        public override void WriteJson(JsonWriter writer, CryptoComOrderBookEntry value, JsonSerializer serializer) =>
-            new Newtonsoft.Json.Linq.JArray(value.Price, value.Quantity, value.Count).WriteTo(writer);
-    }
 }

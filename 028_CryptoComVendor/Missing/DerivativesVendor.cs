@@ -2,7 +2,7 @@ global using CryptoComSymbol = CryptoComVendor.API.Objects.CryptoComSymbol;
 global using CryptoComFunding = CryptoComVendor.API.Objects.Common.CryptoComSymbolFundingRate;
 global using CryptoComMarkPrice = CryptoComVendor.API.Objects.Common.CryptoComSymbolMarkPrice;
 global using CryptoComLastPrice = CryptoComVendor.API.Objects.Common.CryptoComSymbolIndexPrice;
-global using CryptoComCandle = 넌.넌널;
+global using CryptoComCandle = CryptoComVendor.API.Objects.Common.CryptoComResponseCandlestick;
 global using ICryptoComInstrument = CryptoComVendor.API.Interfaces.ICryptoComInstrument;
 using Clients;
 using CryptoComVendor.Api.Connection;

@@ -59,22 +59,11 @@ namespace 넌
         protected string 낿(string currency) => FormatCurrencyName(currency);
     }
 
-    /// <summary>A candle of 냶너's history: the REST candle with its time in UTC.</summary>
-    internal class 넌널 : CandleItem
-    {
-        public DateTime TimeUtc => DateTimeOffset.FromUnixTimeMilliseconds(T).UtcDateTime;
-        public double Open => O;
-        public double High => H;
-        public double Low => L;
-        public double Close => C;
-        public double Volume => V;
-    }
+    /// <summary>A candle of 냶너's history: the part's CryptoComResponseCandlestick.</summary>
+    internal class 넌널 : CryptoComResponseCandlestick { }
 
-    /// <summary>A vendor that says whether it trades on margin (the order types read it).</summary>
-    internal interface 넌냹
-    {
-        bool SupportMarginTrading { get; }
-    }
+    /// <summary>A vendor that says whether it trades on margin (the order types read it): the part's IMarginTradingSupport.</summary>
+    internal interface 넌냹 : CryptoComVendor.API.IMarginTradingSupport { }
 }
 
 namespace CryptoComVendor.Protocol.V2

@@ -32,19 +32,6 @@ namespace 냶
         public long 냚난 => CreateTime;
     }
 
-    /// <summary>A user's trade as the trading vendor converts it (the part's UserTrade implements it).</summary>
-    internal interface 냶냶
-    {
-        string Id { get; }
-        string OrderId { get; }
-        string SymbolId { get; }
-        CryptoComSide Side { get; }
-        double Price { get; }
-        double Quantity { get; }
-        double Fee { get; }
-        DateTime CreationTimeUTC { get; }
-    }
-
     /// <summary>A trade listed by private/get-trades or pushed on user.trade; 냵낫 is its time (ms), the paging key.</summary>
     internal class 냶냂 : UserTrade
     {

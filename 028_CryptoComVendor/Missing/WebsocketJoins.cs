@@ -38,24 +38,6 @@ namespace CryptoComVendor.API.Connection
         [JsonProperty("nonce")]
         public long Nonce { get; set; } = System.DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
     }
-
-    /// <summary>The channels of a subscribe/unsubscribe request.</summary>
-    internal class WsParams
-    {
-        [JsonProperty("channels")]
-        public string[] Channels { get; set; }
-    }
-
-    /// <summary>The answer to the server's heartbeat, echoing its id.</summary>
-    internal class WsHeartBeatResponse
-    {
-        [JsonProperty("id")]
-        public long Id { get; set; }
-
-        [JsonProperty("method")]
-        public string Method { get; set; }
-    }
-
 }
 
 namespace CryptoComVendor.API

@@ -1,0 +1,6 @@
+// The part's own classes under the names the built code calls them by.
+global using 냶냶 = CryptoComVendor.API.Interfaces.ICryptoComTrade;
+global using CandleItem = CryptoComVendor.API.Objects.Common.CryptoComResponseCandlestick;
+global using WsHeartBeatResponse = CryptoComVendor.API.Objects.Common.CryptoComResponseHeartbeat;
+global using WsParams = 넌.SubscriptionChannels;
+global using CryptoComOrderBookEntry = 넌.OrderBookEntry;
