@@ -4,3 +4,4 @@ global using CandleItem = CryptoComVendor.API.Objects.Common.CryptoComResponseCa
 global using WsHeartBeatResponse = CryptoComVendor.API.Objects.Common.CryptoComResponseHeartbeat;
 global using WsParams = 넌.SubscriptionChannels;
 global using CryptoComOrderBookEntry = 넌.OrderBookEntry;
+global using 냶낰 = CryptoComVendor.Protocol.V2.IExchangeVendor;

@@ -43,6 +43,8 @@ namespace CryptoComVendor.Protocol.V2
         public double? PriceTickSize { get; set; }
         public bool IsIndex { get; set; }
         public bool MarginTradingEnabled { get; set; }
+        /// <summary>The leverage an order's balance is reckoned at (the balance itself where none is chosen).</summary>
+        public double Leverage { get; set; } = 1;
         public string FormattedQuoteCurrencyName => FormatCurrencyName(Quote);
     }
 
@@ -55,8 +57,18 @@ namespace CryptoComVendor.Protocol.V2
     {
         ExchangeClient GetClient(ExchangeSymbol symbol);
         ExchangeSymbol GetExchangeSymbol(string symbol);
+
+        /// <summary>The balance calculator's names (as 냶낰): a symbol's exchange symbol and the client keeping its balances.</summary>
+        냶.냶넌 GetDerivativeBySymbolId(string symbolId) => GetExchangeSymbol(symbolId);
+        냶.냶낣 GetBalancesProviderByDerivative(냶.냶넌 symbol) => symbol is ExchangeSymbol s ? GetClient(s) as 냶.냶낣 : null;
     }
 
     /// <summary>The vendor the order types read (넌냹, as the spot vendor 냶너 names it).</summary>
     internal interface IMarginTradingVendor : 넌.넌냹 { }
+}
+
+namespace 냶
+{
+    /// <summary>A symbol of a derivatives market client (the balance calculator reckons its balance with leverage).</summary>
+    internal class 냶낗 : CryptoComVendor.Protocol.V2.ExchangeSymbol { }
 }

@@ -31,12 +31,17 @@ namespace CryptoComVendor.Protocol.V2
             try
             {
                 foreach (JToken item in api.GetInstruments(connectRequestParameters.CancellationToken))
-                    symbols[(string)item["id"]] = new ExchangeSymbol
-                    {
-                        Id = (string)item["id"], Base = (string)item["base"], Quote = (string)item["quote"],
-                        PriceTickSize = (double?)item["tick_size"], IsIndex = (bool?)item["is_index"] ?? false,
-                        MarginTradingEnabled = (bool?)item["margin_trading_enabled"] ?? false,
-                    };
+                {
+                    // A derivatives market's symbols are 냶낗 (the balance calculator reckons them with leverage).
+                    var symbol = symbolType == SymbolType.Crypto ? new ExchangeSymbol() : new 냶.냶낗();
+                    symbol.Id = (string)item["id"];
+                    symbol.Base = (string)item["base"];
+                    symbol.Quote = (string)item["quote"];
+                    symbol.PriceTickSize = (double?)item["tick_size"];
+                    symbol.IsIndex = (bool?)item["is_index"] ?? false;
+                    symbol.MarginTradingEnabled = (bool?)item["margin_trading_enabled"] ?? false;
+                    symbols[symbol.Id] = symbol;
+                }
                 if (stream == null)
                 {
                     stream = createStream(api.Settings);

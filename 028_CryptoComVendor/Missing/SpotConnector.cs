@@ -40,11 +40,16 @@ namespace CryptoComVendor.Entity
         void HandleOrderUpdate(OrderItemBase order);
     }
 
-    /// <summary>A vendor that tells the available balance of an asset and when the balances change.</summary>
-    internal interface ICryptoAssetManagement
+    /// <summary>A vendor that tells the available balance of an asset and when the balances change (the balance
+    /// calculator's provider 냶낣, as the trading vendor is).</summary>
+    internal interface ICryptoAssetManagement : 냶.냶낣
     {
         event Action BalancesUpdated;
         bool TryGetCryptoBalance(string assetId, out double balance);
+
+        void 냶.냶낣.낿(Action handler) => BalancesUpdated += handler;
+        void 냶.냶낣.낒(Action handler) => BalancesUpdated -= handler;
+        bool 냶.냶낣.낿(string currency, out double available) => TryGetCryptoBalance(currency, out available);
     }
 }
 

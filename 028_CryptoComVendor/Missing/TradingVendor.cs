@@ -16,11 +16,9 @@ namespace CryptoComVendor.API.Objects
 
 namespace 냶
 {
-    /// <summary>A symbol as the trading vendor's requests read it: its instrument id (ExchangeSymbol).</summary>
-    internal interface 냶넌
-    {
-        string Id { get; }
-    }
+    /// <summary>A symbol as the trading vendor's requests read it (its instrument id) and the balance calculator its
+    /// leverage: the part's ICryptoComInstrument.</summary>
+    internal interface 냶넌 : ICryptoComInstrument { }
 
     /// <summary>An exchange order as the trading vendor reads it: the part's ICryptoComOrder.</summary>
     internal interface 냶낭 : ICryptoComOrder { }
@@ -51,6 +49,10 @@ namespace 냶
         void 낿(Action handler);
         void 낒(Action handler);
         bool 낿(string currency, out double available);
+
+        /// <summary>The balance calculator's names of them.</summary>
+        event Action Changed { add => 낿(value); remove => 낒(value); }
+        bool TryGetBalance(string currency, out double available) => 낿(currency, out available);
     }
 
     /// <summary>

@@ -1,4 +1,3 @@
-global using ErrorEventArgs = SuperSocket.ClientEngine.ErrorEventArgs;
 using CryptoComVendor.Api.Constants;
 using Newtonsoft.Json;
 

@@ -315,6 +315,11 @@ namespace CryptoComVendor
 			return protocol?.GetAllowedOrderTypes(token);
 		}
 
+		protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
+		{
+			return (protocol as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+		}
+
 		override public IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
 		{
 			return protocol?.GetPendingOrders(token);
@@ -576,9 +581,9 @@ namespace CryptoComVendor.Protocol.V2
 				AssetId = VendorStrings.AccountAsset()
 			};
 		}
-		private IBalanceCalculator CreateBalanceCalculator()
+		protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
 		{
-			return new BalanceCalculator(this);
+			return new 냶.CryptoComBalanceCalculator(this);
 		}
 
 		#region Trades

@@ -8,6 +8,7 @@ using System.Threading;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 using WebSocket4Net;
+using ErrorEventArgs = SuperSocket.ClientEngine.ErrorEventArgs;
 using SuperSocket.ClientEngine;
 
 namespace CryptoComVendor.API.Connection
