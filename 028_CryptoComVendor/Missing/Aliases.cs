@@ -5,3 +5,7 @@ global using WsHeartBeatResponse = CryptoComVendor.API.Objects.Common.CryptoComR
 global using WsParams = 넌.SubscriptionChannels;
 global using CryptoComOrderBookEntry = 넌.OrderBookEntry;
 global using 냶낰 = CryptoComVendor.Protocol.V2.IExchangeVendor;
+global using CryptoComRequest = 냶.ApiRequest;
+global using CryptoComResponse = 넌.ApiResponse;
+global using CryptoComAccountBalance = 넌.AccountBalance;
+global using CryptoComMarginAccountBalance = 냶.MarginAccountBalance;

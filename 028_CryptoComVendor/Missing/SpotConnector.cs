@@ -107,6 +107,7 @@ namespace CryptoComVendor
     {
         internal static API.Enums.CryptoComSide Convert(Side side) => side.ToCryptoComSide();
         internal static API.Enums.CryptoComTimeInForce Convert(TimeInForce timeInForce) => timeInForce.ToCryptoComTimeInForce();
+        internal static string Convert(double value) => value.ToInvariantString();
     }
 }
 

@@ -1,4 +1,5 @@
 using CryptoComVendor.API.Interfaces;
+using CryptoComVendor.API.Common;
 
 namespace CryptoComVendor.API
 {

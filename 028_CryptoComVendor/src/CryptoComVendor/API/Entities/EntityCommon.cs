@@ -1,6 +1,7 @@
 using Newtonsoft.Json;
 using CryptoComVendor.API.Enums;
 using System;
+using CryptoComVendor.API.Objects;
 
 namespace CryptoComVendor.API.Entities
 {

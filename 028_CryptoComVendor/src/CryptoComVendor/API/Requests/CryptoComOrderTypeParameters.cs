@@ -1,6 +1,7 @@
 using CryptoComVendor.API.Enums;
 using CryptoComVendor.Entity;
 using Newtonsoft.Json;
+using CryptoComVendor.API.Interfaces;
 
 namespace CryptoComVendor.API.Requests
 {
