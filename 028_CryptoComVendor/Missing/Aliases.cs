@@ -9,3 +9,5 @@ global using CryptoComRequest = 냶.ApiRequest;
 global using CryptoComResponse = 넌.ApiResponse;
 global using CryptoComAccountBalance = 넌.AccountBalance;
 global using CryptoComMarginAccountBalance = 냶.MarginAccountBalance;
+global using InstrumentsResponse = 넌.InstrumentsResponse;
+global using DerivativeInstrument = 냶.Instrument;

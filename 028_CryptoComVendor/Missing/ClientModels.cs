@@ -55,22 +55,10 @@ namespace Clients
     /// <summary>REST replies and items SpotApiClient/DerivativesApiClient read (nothing live calls their REST).</summary>
     internal class DataResponse<T> : CryptoComResponseData<T> { }
 
-    internal class InstrumentsResponse
-    {
-        [JsonProperty("instruments")]
-        public DerivativeInstrument[] Instruments { get; set; }
-    }
-
     internal class SpotInstrument
     {
         [JsonProperty("id")]
         public string Id { get; set; }
-    }
-
-    internal class DerivativeInstrument
-    {
-        [JsonProperty("instrument_name")]
-        public string Name { get; set; }
     }
 
     internal class RestTrade : CryptoComTrade { }

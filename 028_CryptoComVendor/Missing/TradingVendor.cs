@@ -216,13 +216,10 @@ namespace 넌
             new(CreateOrderRequest.Create(symbol, side, price, triggerPrice, quantity, triggerAbove));
     }
 
-    /// <summary>An order to cancel (private/cancel-order).</summary>
-    internal class 넌넊
+    /// <summary>An order to cancel (private/cancel-order): the part's CryptoComOrderIdParameters.</summary>
+    internal class 넌넊 : CryptoComVendor.API.Requests.CryptoComOrderIdParameters
     {
-        public 넌넊(long orderId) => OrderId = orderId;
-
-        [Newtonsoft.Json.JsonProperty("order_id")]
-        public long OrderId { get; }
+        public 넌넊(long orderId) : base(orderId) { }
     }
 
     /// <summary>A position to close at the market (private/close-position): only its instrument.</summary>

@@ -20,23 +20,8 @@ namespace CryptoComVendor.API.Connection
         internal const string OnMessageMethodName = "OnWebSocketMessage";
     }
 
-    /// <summary>A request on the socket: id, method, its parameters and a nonce.</summary>
-    internal class WsRequest<T>
-    {
-        private static long lastId;
-
-        [JsonProperty("id")]
-        public long Id { get; set; } = System.Threading.Interlocked.Increment(ref lastId);
-
-        [JsonProperty("method")]
-        public string Method { get; set; }
-
-        [JsonProperty("params")]
-        public T Params { get; set; }
-
-        [JsonProperty("nonce")]
-        public long Nonce { get; set; } = System.DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
-    }
+    /// <summary>A request on the socket (id, method, its parameters and a nonce): the part's ApiRequest.</summary>
+    internal class WsRequest<T> : 냶.ApiRequest<T> { }
 }
 
 namespace CryptoComVendor.API
