@@ -181,12 +181,6 @@ namespace 냶
             return reply.Result is T result ? items(result) ?? [] : [];
         }
 
-        internal class AccountList
-        {
-            [JsonProperty("accounts")]
-            public 냶납[] Accounts { get; set; }
-        }
-
         private class OrderList
         {
             [JsonProperty("order_list")]
