@@ -16,11 +16,9 @@ namespace CryptoComVendor.API.Objects
 
 namespace 냶
 {
-    /// <summary>A symbol as the trading vendor's requests read it: its instrument id (ExchangeSymbol).</summary>
-    internal interface 냶넌
-    {
-        string Id { get; }
-    }
+    /// <summary>A symbol as the trading vendor's requests read it (its instrument id) and the balance calculator its
+    /// leverage: the part's ICryptoComInstrument.</summary>
+    internal interface 냶넌 : ICryptoComInstrument { }
 
     /// <summary>An exchange order as the trading vendor reads it: the part's ICryptoComOrder.</summary>
     internal interface 냶낭 : ICryptoComOrder { }
@@ -30,19 +28,6 @@ namespace 냶
     internal class 냶낙 : CryptoComOrder, 냶낭
     {
         public long 냚난 => CreateTime;
-    }
-
-    /// <summary>A user's trade as the trading vendor converts it (the part's UserTrade implements it).</summary>
-    internal interface 냶냶
-    {
-        string Id { get; }
-        string OrderId { get; }
-        string SymbolId { get; }
-        CryptoComSide Side { get; }
-        double Price { get; }
-        double Quantity { get; }
-        double Fee { get; }
-        DateTime CreationTimeUTC { get; }
     }
 
     /// <summary>A trade listed by private/get-trades or pushed on user.trade; 냵낫 is its time (ms), the paging key.</summary>
@@ -64,6 +49,10 @@ namespace 냶
         void 낿(Action handler);
         void 낒(Action handler);
         bool 낿(string currency, out double available);
+
+        /// <summary>The balance calculator's names of them.</summary>
+        event Action Changed { add => 낿(value); remove => 낒(value); }
+        bool TryGetBalance(string currency, out double available) => 낿(currency, out available);
     }
 
     /// <summary>
@@ -227,13 +216,10 @@ namespace 넌
             new(CreateOrderRequest.Create(symbol, side, price, triggerPrice, quantity, triggerAbove));
     }
 
-    /// <summary>An order to cancel (private/cancel-order).</summary>
-    internal class 넌넊
+    /// <summary>An order to cancel (private/cancel-order): the part's CryptoComOrderIdParameters.</summary>
+    internal class 넌넊 : CryptoComVendor.API.Requests.CryptoComOrderIdParameters
     {
-        public 넌넊(long orderId) => OrderId = orderId;
-
-        [Newtonsoft.Json.JsonProperty("order_id")]
-        public long OrderId { get; }
+        public 넌넊(long orderId) : base(orderId) { }
     }
 
     /// <summary>A position to close at the market (private/close-position): only its instrument.</summary>

@@ -1,4 +1,3 @@
-global using ErrorEventArgs = SuperSocket.ClientEngine.ErrorEventArgs;
 using CryptoComVendor.Api.Constants;
 using Newtonsoft.Json;
 
@@ -21,41 +20,8 @@ namespace CryptoComVendor.API.Connection
         internal const string OnMessageMethodName = "OnWebSocketMessage";
     }
 
-    /// <summary>A request on the socket: id, method, its parameters and a nonce.</summary>
-    internal class WsRequest<T>
-    {
-        private static long lastId;
-
-        [JsonProperty("id")]
-        public long Id { get; set; } = System.Threading.Interlocked.Increment(ref lastId);
-
-        [JsonProperty("method")]
-        public string Method { get; set; }
-
-        [JsonProperty("params")]
-        public T Params { get; set; }
-
-        [JsonProperty("nonce")]
-        public long Nonce { get; set; } = System.DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
-    }
-
-    /// <summary>The channels of a subscribe/unsubscribe request.</summary>
-    internal class WsParams
-    {
-        [JsonProperty("channels")]
-        public string[] Channels { get; set; }
-    }
-
-    /// <summary>The answer to the server's heartbeat, echoing its id.</summary>
-    internal class WsHeartBeatResponse
-    {
-        [JsonProperty("id")]
-        public long Id { get; set; }
-
-        [JsonProperty("method")]
-        public string Method { get; set; }
-    }
-
+    /// <summary>A request on the socket (id, method, its parameters and a nonce): the part's ApiRequest.</summary>
+    internal class WsRequest<T> : 냶.ApiRequest<T> { }
 }
 
 namespace CryptoComVendor.API
