@@ -15,7 +15,7 @@ namespace 너
     /// Builds the price-target measurements from three screen lines: entry in the middle, upper and
     /// lower levels above and below, and the text of the three labels.
     /// </summary>
-    class 너냲
+    partial class 너냲
     {
         private const string RiskRewardTitle = "Risk/Reward";
 
@@ -208,7 +208,7 @@ namespace 너
             // In the percent unit, Risk is a percentage of the balance. For example, 2 on a
             // balance of 10000 gives 200. In the other unit, Risk is already an amount.
             double balance = ((!tool.UseAccountBalance) ? tool.CustomBalance : drawingParams.Account.Balance);
-            double riskAmount = ((tool.RiskUnit != PriceTargetsDataCacheTool.넌.낒낡냴) ? (tool.Risk / 100.0 * balance) : tool.Risk);
+            double riskAmount = ((tool.RiskUnit != PriceTargetsDataCacheTool.RiskUnitValue.Money) ? (tool.Risk / 100.0 * balance) : tool.Risk);
             // A hit bar found by the scan marks the trade as closed. Its exit is then the level
             // that was hit, not the last price.
             bool isClosed = UpArea.낿() || DownArea.낿();
@@ -247,30 +247,30 @@ namespace 너
             }
 
             string volumeText = string.Empty;
-            PriceTargetsDataCacheTool.냶 volumeAsset;
+            PriceTargetsDataCacheTool.VolumeAssetValue volumeAsset;
             switch (volumeAsset = tool.SelectedVolumAsset)
             {
-            case PriceTargetsDataCacheTool.냶.낒낡냖:
+            case PriceTargetsDataCacheTool.VolumeAssetValue.Lot:
                 volumeText = quantity.ToString();
                 break;
-            case PriceTargetsDataCacheTool.냶.낒낡냄:
+            case PriceTargetsDataCacheTool.VolumeAssetValue.UnitsInConvex:
                 volumeText = $"{qf.낭낛()}{Math.Round(entryPrice * quantity, MidpointRounding.AwayFromZero)}";
                 break;
-            case PriceTargetsDataCacheTool.냶.낒낡냋:
+            case PriceTargetsDataCacheTool.VolumeAssetValue.UnitsInAssets:
                 volumeText = $"{quantity.ToString()}{qf.낭냫()}{Math.Round(entryPrice * quantity, MidpointRounding.AwayFromZero)}{qf.냬()}";
                 break;
             }
 
             // The two label views differ only in which fragments are joined. Any other view value
             // leaves the three strings as they were.
-            if (tool.LabelView == PriceTargetsDataCacheTool.낒.낒낡냚)
+            if (tool.LabelView == PriceTargetsDataCacheTool.LabelViewValue.Extended)
             {
                 string status = ((!isClosed) ? qf.낭넀() : qf.낭냹());
                 낒낣냳 = $"{upperTitle}{qf.낭넉()}{drawingParams.Symbol.FormatPrice(upperPrice)}{qf.냯()}{GetPercent(entryPrice, upperPrice).ToString(qf.낭낥())}{qf.낭낼()}{upperTicks}{qf.낭냥()}{upperAmount}";
                 낒낣넋 = $"{status}{qf.낭냽()}{priceChange}{qf.낭낝()}{qf.낭낹()}{qf.낭넉()}{riskReward}{qf.낭내()}{drawingParams.Symbol.FormatPrice(entryPrice)}{qf.낭낯()}{volumeText}";
                 낒낣냍 = $"{lowerTitle}{qf.낭넉()}{drawingParams.Symbol.FormatPrice(lowerPrice)}{qf.냯()}{GetPercent(entryPrice, lowerPrice).ToString(qf.낭낥())}{qf.낭낼()}{lowerTicks}{qf.낭냥()}{lowerAmount}";
             }
-            else if (tool.LabelView == PriceTargetsDataCacheTool.낒.낒낡냕)
+            else if (tool.LabelView == PriceTargetsDataCacheTool.LabelViewValue.Common)
             {
                 string shortStatus = ((!isClosed) ? qf.낭낪() : qf.낭낱());
                 낒낣냳 = $"{upperTitle}{qf.낭넉()}{drawingParams.Symbol.FormatPrice(upperPrice)}{qf.냯()}{GetPercent(entryPrice, upperPrice).ToString(qf.낭낥())}{qf.낭냓()}{upperAmount}";
