@@ -55,4 +55,42 @@ public class ChartTwinsTests
         Assert.Contains(tool.Symbol.FormatPrice(101), (string)Get(targets, "LabelUpperText"));
         Assert.Contains(tool.Symbol.FormatPrice(98), (string)Get(targets, "LabelLowerText"));
     });
+
+    private static SettingItem Find(IEnumerable<SettingItem> items, string name) =>
+        items.Select(i => i.Name == name ? i : i.Value is IEnumerable<SettingItem> inner ? Find(inner, name) : null).FirstOrDefault(i => i != null);
+
+    private static VolumeAnalysisData Levels(double poc, double other) => new()
+    {
+        Total = new VolumeAnalysisItem { Volume = 15 },
+        PriceLevels = new Dictionary<double, VolumeAnalysisItem> { [poc] = new() { Volume = 10 }, [other] = new() { Volume = 5 } },
+    };
+
+    // The cluster chart's POC extension lines, switched on in its settings over bars whose volume analysis is in: the POC
+    // of the bar three back (102, above every later bar) runs on; the one of the bar two back (100) ends at the next bar,
+    // which trades through it.
+    [Fact]
+    public void Cluster_chart_extends_each_bars_poc_until_a_later_bar_trades_through_it() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = OpenChart("PE1");
+        var history = chart.MainCashItemSeries.CashItem.historicalData;
+        chart.VolumeAnalysisRenderersSet.ClusterVisible = true;
+        for (int i = 0; i < 200 && history.VolumeAnalysisCalculationProgress?.State != VolumeAnalysisCalculationState.Finished; i++)
+            Thread.Sleep(50);
+        history[3, SeekOriginHistory.End].VolumeAnalysisData = Levels(102, 100);
+        history[2, SeekOriginHistory.End].VolumeAnalysisData = Levels(100, 101);
+        var renderer = chart.VolumeAnalysisRenderersSet.ClusterChartRenderer;
+        var settings = renderer.Settings;
+        Find(settings, "ExtendPOCUntilIntersection").Value = true;
+
+        renderer.Settings = settings;
+
+        var manager = Get(renderer, "extensionsLinesManager");
+        IEnumerable<object> Lines() => ((System.Collections.IEnumerable)Get(manager, "ExtensionsLinesInfo")).Cast<object>();
+        for (int i = 0; i < 200 && Lines().Count() < 2; i++)
+            Thread.Sleep(50);
+        var lines = Lines().ToDictionary(l => (double)Get(l, "Price"), l => (Start: (long)Get(l, "TimeStart"), End: (long)Get(l, "TimeEnd")));
+        Assert.Equal([100d, 102d], lines.Keys.Order());
+        Assert.Equal((history[3, SeekOriginHistory.End].TicksLeft, long.MaxValue), lines[102]);
+        Assert.Equal((history[2, SeekOriginHistory.End].TicksLeft, history[1, SeekOriginHistory.End].TicksLeft), lines[100]);
+    });
 }

@@ -11,7 +11,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
 {
     public partial class VolumeProfileContentSettings
     {
-        internal ExtensionLineSettings ExtensionLineSettings => this.miscSettings as ExtensionLineSettings;
+        /// <summary>The content's POC extension lines; a content made without them (the footprint's general content) has
+        /// lines that are never switched on (the cluster chart's POC extension calculator reads every content's).</summary>
+        internal ExtensionLineSettings ExtensionLineSettings => this.miscSettings as ExtensionLineSettings ?? NoExtensionLines;
+
+        private static readonly ExtensionLineSettings NoExtensionLines = new();
 
         /// <summary>The content's value alerts (a level's value of the content's field reaching the alert's value).</summary>
         internal List<VolumeProfileAlertSettings> Alerts { get; } = new List<VolumeProfileAlertSettings>();

@@ -1,7 +1,7 @@
 // Absent from the repository: pieces of the cluster (footprint) chart, written from ClusterChartRenderer and the
-// volume profile content settings: a bar's cluster data (the repository's ClusterBarData) and the POC extension lines
-// (their settings, which are the content settings' "misc" settings, VolumeProfileMiscSettings of h/charta, and the
-// manager that ends each line at the first later bar that trades through its price).
+// volume profile content settings: a bar's cluster data (the repository's ClusterBarData) and the POC extension lines'
+// settings, which are the content settings' "misc" settings (VolumeProfileMiscSettings of h/charta); their calculator is
+// src/_/_.7.cs (난.PocExtensionCalculator, h/chart20), which names these settings 난낡.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -37,6 +37,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         public bool ExtendPOCUntilIntersection { get; set; }
         public int NumberOfLastBars { get; set; } = 10;
+
+        /// <summary>Lines of POCs whose value is below FilterPOCValue are not drawn (no setting switches it on here).</summary>
+        public bool UseFiltrationByValue { get; set; }
+        public double FilterPOCValue { get; set; } = 100;
 
         /// <summary>The pen of the extension lines (from the line setting).</summary>
         public Pen PocPen { get; private set; } = new(Color.Orange, 1);
@@ -79,70 +83,5 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         }
 
         public void Dispose() => this.PocPen?.Dispose();
-    }
-
-    /// <summary>A POC extension line: from its bar to the first later bar that trades through the price (long.MaxValue: still open).</summary>
-    internal sealed class ExtensionLineInfo
-    {
-        public double Price { get; init; }
-        public long StartTime { get; init; }
-        public long EndTime { get; set; } = long.MaxValue;
-        public bool IsValid { get; init; } = true;
-        public Pen Pen { get; init; }
-    }
-
-    /// <summary>
-    /// Builds the POC extension lines of the last bars for each enabled setting: the bar's POC (the level with the
-    /// most of the setting's field) carried right until a later bar's range covers it.
-    /// </summary>
-    internal sealed class ExtensionLinesManager
-    {
-        private readonly ExtensionLineSettings[] settings;
-        private readonly object sync = new();
-        private ExtensionLineInfo[] lines = Array.Empty<ExtensionLineInfo>();
-
-        public ExtensionLinesManager(ExtensionLineSettings[] settings) => this.settings = settings.Where(s => s != null).ToArray();
-
-        public bool IsUpdated { get; private set; }
-
-        public IEnumerable<ExtensionLineInfo> ExtensionsLinesInfo => this.lines;
-
-        public void Update(HistoricalData history, ClusterChartDataSourceUpdateReason reason)
-        {
-            lock (this.sync)
-            {
-                this.IsUpdated = false;
-                var result = new List<ExtensionLineInfo>();
-                if (history != null)
-                {
-                    foreach (var setting in this.settings.Where(s => s.Enabled && s.ExtendPOCUntilIntersection))
-                    {
-                        int count = Math.Min(setting.NumberOfLastBars, history.Count - 1);
-                        // Offset 0 is the live bar: it starts no line but can end older ones.
-                        for (int offset = 1; offset <= count; offset++)
-                        {
-                            var bar = history[offset, SeekOriginHistory.End];
-                            var levels = bar.VolumeAnalysisData?.PriceLevels;
-                            if (levels == null || levels.Count == 0)
-                                continue;
-                            double poc = levels.OrderByDescending(l => l.Value.GetValue(setting.Field)).First().Key;
-                            var line = new ExtensionLineInfo { Price = poc, StartTime = bar.TicksLeft, Pen = setting.PocPen };
-                            for (int later = offset - 1; later >= 0; later--)
-                            {
-                                var next = history[later, SeekOriginHistory.End];
-                                if (next[PriceType.Low] <= poc && next[PriceType.High] >= poc)
-                                {
-                                    line.EndTime = next.TicksLeft;
-                                    break;
-                                }
-                            }
-                            result.Add(line);
-                        }
-                    }
-                }
-                this.lines = result.ToArray();
-                this.IsUpdated = true;
-            }
-        }
     }
 }

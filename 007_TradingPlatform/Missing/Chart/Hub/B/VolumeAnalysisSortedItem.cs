@@ -22,6 +22,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         public static VolumeAnalysisSortedItem Create(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice, bool includeEmptyLevels, double tickSize)
             => new(FilteredResult.Create(data, field, useAbsoluteExtremes, minPrice, maxPrice, includeEmptyLevels, tickSize));
 
+        /// <summary>Create under the name src/_ gives it (난낲.낿).</summary>
+        internal static VolumeAnalysisSortedItem 낿(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice, bool includeEmptyLevels, double tickSize)
+            => Create(data, field, useAbsoluteExtremes, maxPrice, minPrice, includeEmptyLevels, tickSize);
+
         /// <summary>The value area holding the share of the total (0.7 or 70: seventy per cent).</summary>
         public VolumeAreaItem GetVolumeAreaItem(double percent)
         {

@@ -726,16 +726,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // Lines start at the right edge of the starting bar, less 3 pixels. If the
                     // start is off the left edge, it is pulled 50 pixels past the edge so the line
                     // cap is not seen.
-                    int lineStartScreenX = (int)(window.PointsConverter.GetScreenX(levelLineInfo.StartTime, null) + barW - 3);
+                    int lineStartScreenX = (int)(window.PointsConverter.GetScreenX(levelLineInfo.TimeStart, null) + barW - 3);
 
                     if (clientRectangle.Left > lineStartScreenX)
                         lineStartScreenX = clientRectangle.Left - 50;
 
                     // An EndTime of long.MaxValue means the line has no end. It runs 50 pixels
                     // past the right edge.
-                    var screenX = levelLineInfo.EndTime == long.MaxValue
+                    var screenX = levelLineInfo.TimeEnd == long.MaxValue
                         ? clientRectangle.Right + 50
-                        : (int)window.PointsConverter.GetScreenX(levelLineInfo.EndTime, null);
+                        : (int)window.PointsConverter.GetScreenX(levelLineInfo.TimeEnd, null);
 
                     var lineEndScreenX = screenX;
                     // Lines shorter than one bar width are not drawn.
