@@ -2,7 +2,7 @@
 // renderer's calls.
 global using VolumeProfileRawParameters = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileCentralAreaInfo;
 global using ImbalanceZoneType = ImbalanceZones.ImbalanceZoneType;
-global using ImbalanceLabelData = VolumeProfileInternals.ImbalanceLabelData;
+global using ImbalanceLabelData = TradingPlatform.PresentationLayer.Plugins.Shared.PriceZone;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

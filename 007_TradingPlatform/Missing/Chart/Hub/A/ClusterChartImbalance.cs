@@ -58,7 +58,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     }
 
     /// <summary>The zero/unfinished marks and labels of the visible bars, with the brushes and pens to draw them.</summary>
-    internal class ClusterChartStackedZonesData : VolumeProfileInternals.ImbalanceZoneColorInfo
+    internal class ClusterChartStackedZonesData : TradingPlatform.PresentationLayer.Plugins.Shared.PriceScaleDescriptor
     {
         public ClusterChartStackedZonesData(System.Drawing.Brush zeroTextBrush, System.Drawing.Pen zeroPen, System.Drawing.Brush unfinishedTextBrush, System.Drawing.Pen unfinishedPen)
             : base(zeroTextBrush, zeroPen, unfinishedTextBrush, unfinishedPen)

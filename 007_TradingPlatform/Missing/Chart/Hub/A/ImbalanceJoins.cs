@@ -7,7 +7,7 @@
 global using CumulativeImbalancesCounts = ImbalanceZones.BarImbalanceCache;
 global using ImbalanceBarItem = ImbalanceZones.BarImbalanceCache;
 global using ClusterChartLastBarInfo = ImbalanceData.ImbalanceBarState;
-global using BarBasedZones = VolumeProfileInternals.RatioInfo;
+global using BarBasedZones = TradingPlatform.PresentationLayer.Plugins.Shared.PriceScaleBarData;
 global using ValueAreaType = ImbalanceZones.ImbalanceZoneType;
 global using ZeroValue = ImbalanceZones.ZeroPrintType;
 global using ZoneIntersectionType = TradingPlatform.PresentationLayer.Renderers.Chart.Cluster.Imbalance.ImbalanceIntersectionType;

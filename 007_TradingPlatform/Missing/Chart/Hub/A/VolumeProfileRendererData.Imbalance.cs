@@ -8,6 +8,6 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
     {
         internal ClusterChartStackedZonesData StackedZonesData { get; set; }
 
-        internal VolumeProfileInternals.ImbalanceZoneColorInfo IMBALANCE_ZONE_COLOR_INFO => StackedZonesData;
+        internal TradingPlatform.PresentationLayer.Plugins.Shared.PriceScaleDescriptor IMBALANCE_ZONE_COLOR_INFO => StackedZonesData;
     }
 }

@@ -669,9 +669,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // and no null check, so this step must come first.
                     foreach (var zero in imbalanceDataManager.ZeroAndUnfinishedImbalances.Where(t => t.Key >= curCacheRange.First().Time && t.Key <= curCacheRange.Last().Time))
                     {
-                        if (!eventsData.ZeroAndUnfinishedImbalances.TryGetValue(zero.Key, out var v))
+                        if (!eventsData.Bars.TryGetValue(zero.Key, out var v))
                         {
-                            eventsData.ZeroAndUnfinishedImbalances[zero.Key] = v = new BarBasedZones();
+                            eventsData.Bars[zero.Key] = v = new BarBasedZones();
                             if (imbalanceDataManager.ZeroAndUnfinishedImbalances.TryGetValue(zero.Key, out var saved))
                             {
                                 v.HasTopUnfinishedAuction = saved.HasTopUnfinishedAuction;
@@ -691,8 +691,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         {
                             var imbalanceStyle = settings.SortedImbalanceLevelStyles[imbalance.ImbalanceColoringIndex];
                             var color = imbalance.Type == ImbalanceZoneType.Buy ? imbalanceStyle.BuyTextColor : imbalanceStyle.SellTextColor;
-                            eventsData.ZeroAndUnfinishedImbalances.TryGetValue(stacked.Key, out var v);
-                            v.BarZones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
+                            eventsData.Bars.TryGetValue(stacked.Key, out var v);
+                            v.Zones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
                         }
                     }
                     foreach (var stacked in imbalanceDataManager.RealTimeZones.Where(t => t.Key >= curCacheRange.First().Time && t.Key <= curCacheRange.Last().Time))
@@ -701,8 +701,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         {
                             var imbalanceStyle = settings.SortedImbalanceLevelStyles[imbalance.ImbalanceColoringIndex];
                             var color = imbalance.Type == ImbalanceZoneType.Buy ? imbalanceStyle.BuyTextColor : imbalanceStyle.SellTextColor;
-                            eventsData.ZeroAndUnfinishedImbalances.TryGetValue(stacked.Key, out var v);
-                            v.BarZones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
+                            eventsData.Bars.TryGetValue(stacked.Key, out var v);
+                            v.Zones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
                         }
                     }
                 }

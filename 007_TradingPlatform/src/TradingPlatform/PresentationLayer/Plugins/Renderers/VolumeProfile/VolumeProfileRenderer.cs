@@ -775,7 +775,7 @@ public class VolumeProfileRenderer
                 {
                     if (od.ImbalanceZoneColorInfo != null && level.Time.HasValue)
                     {
-                        var ratioInfo = od.ImbalanceZoneColorInfo?.FORMULAS_BY_KEY_TIME?.TryGetValue(level.Time.Value, out var formulaInfo)
+                        var ratioInfo = od.ImbalanceZoneColorInfo?.Bars?.TryGetValue(level.Time.Value, out var formulaInfo)
                                             == true
                                             ? formulaInfo
                                             : null;
@@ -788,7 +788,7 @@ public class VolumeProfileRenderer
 
                         if (ratioInfo != null)
                         {
-                            foreach (var ratio in ratioInfo.LIST)
+                            foreach (var ratio in ratioInfo.Zones)
                             {
                                 // Buy cells follow high-level ratio zones and Sell cells follow
                                 // low-level ones, over the zone's inclusive price range.
