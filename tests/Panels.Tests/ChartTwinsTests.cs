@@ -93,4 +93,33 @@ public class ChartTwinsTests
         Assert.Equal((history[3, SeekOriginHistory.End].TicksLeft, long.MaxValue), lines[102]);
         Assert.Equal((history[2, SeekOriginHistory.End].TicksLeft, history[1, SeekOriginHistory.End].TicksLeft), lines[100]);
     });
+
+    private static object Vwap(string method, params object[] args) =>
+        typeof(VwapChartTests).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, args)!;
+
+    // A deviation band's forward extension (its upper and lower lines carried right from the finished range, the lines of
+    // PluginHelpers' IndicatorInterval and TimeInterval) is drawn in its own colour on both sides of the VWAP's forward line.
+    [Fact]
+    public void Vwap_deviation_forward_extension_is_drawn_on_both_sides_of_the_vwap_extension() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = OpenChart("VWP6");
+        var renderer = Vwap("ShowVwap", chart, (Action<List<SettingItem>>)(items =>
+        {
+            void Set(string name, object value) => Vwap("Set", items, name, value);
+            Set("ShowForwardExtensions", true);
+            Set("ForwardVwapExtensionLine", Vwap("Line", Color.Lime));
+            Set("{STD.PrefixEnabled}2", true);
+            Set("{STD.PrefixForwardExtensionsType}2", new SelectItem("Line", 1));
+            Set("{STD.PrefixForwardExtensionsLineStyle}2", Vwap("Line", Color.Blue));
+        }));
+        var extensions = Vwap("Field", renderer, "vwapForwardExtensionDrawer");
+        for (int i = 0; i < 200 && !(bool)Get(extensions, "IsRecalculated"); i++)
+            Thread.Sleep(50);
+
+        var vwapLine = (List<int>)Vwap("Draw", chart, Color.Lime);
+        var band = (List<int>)Vwap("Draw", chart, Color.Blue);
+
+        Assert.NotEmpty(vwapLine);
+        Assert.True(band.Min() < vwapLine.Min() && band.Max() > vwapLine.Max());
+    });
 }

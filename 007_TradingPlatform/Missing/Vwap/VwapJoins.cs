@@ -1,6 +1,4 @@
 // VWAP (h/vwap, wave 4): names the VWAP renderer and drawing use for types the repository holds under other names.
-global using VwapChartPlotPoint = 난.난낒;
-global using VwapChartPlotDeviation = 냣.냣냕;
 global using VWAPPlotStyle = 난.난낭;
 // the forward extensions' result the line renderer takes is the repository's forward-extension builder
 global using VwapHistoryAreasResult = 너.VwapForwardExtensions;

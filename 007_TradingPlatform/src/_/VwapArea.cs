@@ -19,7 +19,7 @@ namespace 난 {
             }
         }
         private 난낒 vwapLine;
-        public IList<냣.냣냕> Deviations;
+        public IList<냣냕> Deviations;
 
         public IList<난낒> UpMpd {
             get {
@@ -81,19 +81,19 @@ namespace 난 {
         }
 
         public void CreateDeviations(List<냣.냣냀> deviations) {
-            var list = new List<냣.냣냕>();
-            냣.냣냕 line = null;
+            var list = new List<냣냕>();
+            냣냕 line = null;
             난낒 down = null;
 
             // Each upper line keeps links to the previous pair and to its own lower line. Only the
             // first has no previous line, so IsLimited is false for it alone.
             foreach (var i in deviations) {
-                var lineUp = new 냣.냣냕(i.Id) {
+                var lineUp = new 냣냕(i.Id) {
                     Price = 난낣.낿(this.vwapItem, i.낿(this.vwapItem)),
                     StartTimeTicks = this.vwapItem.TicksLeft,
                     Type = 난낭.낒냬나,
-                    낒냼낮 = line,
-                    낒넄낒 = down,
+                    FirstInterval = line,
+                    LastInterval = down,
                     IsLimited = line != null
                 };
 
@@ -103,7 +103,7 @@ namespace 난 {
                     Type = 난낭.낒냬나
                 };
 
-                lineUp.낒넄낿 = nlineDown;
+                lineUp.LinkedInterval = nlineDown;
                 list.Add(lineUp);
 
                 line = lineUp;
@@ -145,11 +145,11 @@ namespace 난 {
 
             if (this.Deviations != null) {
                 foreach (var i in deviations) {
-                    var entity = this.Deviations.First(p => p.낒냼낞 == i.Id);
+                    var entity = this.Deviations.First(p => p.RangeIndex == i.Id);
                     entity.Price = 난낣.낿(item, i.낿(item));
                     entity.StartTimeTicks = item.TicksLeft;
 
-                    var downEntity = entity.낒넄낿;
+                    var downEntity = entity.LinkedInterval;
                     if (downEntity != null) {
                         downEntity.Price = 난낣.낿(item, -i.낿(item));
                         downEntity.StartTimeTicks = item.TicksLeft;

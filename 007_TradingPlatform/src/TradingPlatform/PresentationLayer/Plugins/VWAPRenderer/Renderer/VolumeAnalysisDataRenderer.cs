@@ -372,13 +372,13 @@ namespace TradingPlatform.PresentationLayer.Plugins.VWAPRenderer.Renderer
                                             break;
                                         case VWAPPlotStyle.DeviationForwardExtension:
                                             var deviationLine = line as VwapChartPlotDeviation;
-                                            var stdSettings = this.Settings.EnabledDeviationsMap[deviationLine.Id];
+                                            var stdSettings = this.Settings.EnabledDeviationsMap[deviationLine.RangeIndex];
 
                                             if (vwapAreasBounds.AreaOffset > stdSettings.ForwardExtensions)
                                                 continue;
 
                                             var upperLine = this.GetBottomTopScreenPositionFromLine(deviationLine, xScale, drawByXpos, yConverter, window);
-                                            var bottomLine = this.GetBottomTopScreenPositionFromLine(deviationLine.NextDeviation, xScale, drawByXpos, yConverter, window);
+                                            var bottomLine = this.GetBottomTopScreenPositionFromLine(deviationLine.LinkedInterval, xScale, drawByXpos, yConverter, window);
 
                                             if (stdSettings.ForwardExtensionsType == STDForwardExtensionsType.Line || stdSettings.ForwardExtensionsType == STDForwardExtensionsType.LineAndArea)
                                             {
@@ -399,8 +399,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.VWAPRenderer.Renderer
                                                 }
                                                 else
                                                 {
-                                                    var previuosUpper = currentSessionTopBottomPosition.Item1 == 0 && currentSessionTopBottomPosition.Item2 == 0 && currentSessionTopBottomPosition.Item3 == 0 ? GetBottomTopScreenPositionFromLine(deviationLine.PreviousDeviation, xScale, drawByXpos, yConverter, window) : currentSessionTopBottomPosition;
-                                                    var previuosBottom = previousBottomSessionTopBottomPosition.Item1 == 0 && previousBottomSessionTopBottomPosition.Item2 == 0 && previousBottomSessionTopBottomPosition.Item3 == 0 ? GetBottomTopScreenPositionFromLine(deviationLine.PreviousBottomDeviation, xScale, drawByXpos, yConverter, window) : previousBottomSessionTopBottomPosition;
+                                                    var previuosUpper = currentSessionTopBottomPosition.Item1 == 0 && currentSessionTopBottomPosition.Item2 == 0 && currentSessionTopBottomPosition.Item3 == 0 ? GetBottomTopScreenPositionFromLine(deviationLine.FirstInterval, xScale, drawByXpos, yConverter, window) : currentSessionTopBottomPosition;
+                                                    var previuosBottom = previousBottomSessionTopBottomPosition.Item1 == 0 && previousBottomSessionTopBottomPosition.Item2 == 0 && previousBottomSessionTopBottomPosition.Item3 == 0 ? GetBottomTopScreenPositionFromLine(deviationLine.LastInterval, xScale, drawByXpos, yConverter, window) : previousBottomSessionTopBottomPosition;
                                                     var rectangle = new RectangleF(upperLine.Item2, upperLine.Item1, previuosUpper.Item3 - upperLine.Item2, previuosUpper.Item1 - upperLine.Item1);
 
                                                     graph.FillRectangle(stdSettings.ForwardExtensionsAreaBrush, rectangle);
@@ -542,7 +542,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.VWAPRenderer.Renderer
                 if (!Settings.ShowDeviationsForwardExtensions || !(line is VwapChartPlotDeviation stdPlot))
                     return false;
 
-                if (!this.Settings.STDForwardExtensionsIds.Contains(stdPlot.Id))
+                if (!this.Settings.STDForwardExtensionsIds.Contains(stdPlot.RangeIndex))
                     return false;
             }
 
