@@ -122,4 +122,26 @@ public class ChartTwinsTests
         Assert.NotEmpty(vwapLine);
         Assert.True(band.Min() < vwapLine.Min() && band.Max() > vwapLine.Max());
     });
+
+    // The chart trading overlay's "Trades" settings are the trade markers' style (Plugins/ChartTradingTools'
+    // ChartTradingToolsDrawableItem): loaded with trades switched on, labels and the big marker, the overlay shows trades
+    // with billets and the markers' icon font takes the size. (The overlay's whole settings list isn't made here: its
+    // position, order and bracket styles fail on the headless host's markers, so the test loads the trades group alone.)
+    [Fact]
+    public void Trading_overlay_trades_settings_show_trades_with_billets_and_the_chosen_marker_size() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = OpenChart("UT1");
+        var overlay = chart.EvnorixChartTradingToolsRenderer;
+        var style = Get(overlay, "userTradeTradingToolStyle");
+        var trades = (IList<SettingItem>)Get(style, "Settings");
+        Find(trades, "Visible").Value = true;
+        Find(trades, "ShowTradeBillets").Value = new SelectItem("", 1);
+        Find(trades, "TradeMarkerSize").Value = new SelectItem("", 24);
+
+        overlay.Settings = [new SettingItemGroup("{Strings.Trading}", new List<SettingItem> { new SettingItemGroup("{Strings.Trades}", trades) })];
+
+        Assert.True(overlay.ShowTrades);
+        Assert.True(overlay.ShowTradeBillets);
+        Assert.Equal(24, ((System.Drawing.Font)Get(style, "TradeMarkerIconFont")).Size);
+    });
 }

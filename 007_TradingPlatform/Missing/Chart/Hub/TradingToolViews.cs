@@ -20,7 +20,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private readonly UserTradeTradingToolStyle style;
         private Action showAllTradesAction;
 
-        public UserTradeTradingToolView(Trade trade, Dictionary<int, List<UserTradeTradingToolView>> groupedMarkers, Dictionary<int, List<UserTradeTradingToolView>> deselectedGroupedMarkers, ChartTradingToolsRenderer renderer, UserTradeTradingToolStyle style)
+        internal UserTradeTradingToolView(Trade trade, Dictionary<int, List<UserTradeTradingToolView>> groupedMarkers, Dictionary<int, List<UserTradeTradingToolView>> deselectedGroupedMarkers, ChartTradingToolsRenderer renderer, UserTradeTradingToolStyle style)
         {
             this.Trade = trade;
             this.groupedMarkers = groupedMarkers;

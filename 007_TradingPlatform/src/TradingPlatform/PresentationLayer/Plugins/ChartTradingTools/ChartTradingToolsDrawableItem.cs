@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 
-internal class ChartTradingToolsDrawableItem : ICustomizable, IThemeChanged
+internal partial class ChartTradingToolsDrawableItem : ICustomizable, IThemeChanged
 {
     private const int TRADE_MARKER_ICON_SIZE_SMALL = 12;
     private const int TRADE_MARKER_ICON_SIZE_MEDIUM = 18;
