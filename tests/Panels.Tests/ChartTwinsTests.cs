@@ -144,4 +144,38 @@ public class ChartTwinsTests
         Assert.True(overlay.ShowTradeBillets);
         Assert.Equal(24, ((System.Drawing.Font)Get(style, "TradeMarkerIconFont")).Size);
     });
+
+    // A selected horizontal line's drawing toolbar has a button of the line's colour (src's LineOptionsColorItem): it shows
+    // the line's colour, and a colour set on it becomes the drawing's line colour.
+    [Fact]
+    public void Drawing_toolbar_line_colour_button_shows_and_sets_the_lines_colour() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = OpenChart("LC1");
+        var tool = DataCacheTool.Create(DrawingType.HorizontalLine);
+        tool.Symbol = chart.Model.Symbol;
+        tool.Points[0][0] = chart.MainCashItemSeries.CashItem.historicalData[10, SeekOriginHistory.End].TicksLeft;
+        tool.Points[0][1] = 100;
+        chart.Drawings.Add(tool);
+        var view = Assert.Single(chart.ToolsRenderer.AllTools, v => v.dataCacheTool == tool);
+        var selection = Get(view, "Selection");
+        selection.GetType().GetProperty("CurrentState", BindingFlags.NonPublic | BindingFlags.Instance)!.SetValue(selection, SelectionState.Selected);
+        var toolbar = Get(chart, "DrawingSettingsToolbarRenderer");
+        object button = null;
+        // the chart's own drawing may rebuild the buttons meanwhile: built again until the button is found
+        for (int i = 0; i < 1200 && button == null; i++)
+        {
+            foreach (var step in new[] { "UpdateActiveToolView", "RebuildButtons" })
+                toolbar.GetType().GetMethod(step, BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(toolbar, null);
+            button = ((System.Collections.IEnumerable)Get(toolbar, "buttons")).Cast<object>().ToArray().FirstOrDefault(b => b?.GetType().Name == "LineOptionsColorItem");
+        }
+        Assert.NotNull(button);
+        var line = (LineOptions)Find(tool.ContextSettings, Get(Get(button, "SettingItem"), "Name").ToString()).Value;
+        var color = button.GetType().GetProperty("Color")!;
+        Assert.Equal(line.Color, (Color)color.GetValue(button)!);
+
+        color.SetValue(button, Color.FromArgb(255, 1, 2, 3));
+
+        var name = Get(Get(button, "SettingItem"), "Name").ToString();
+        Assert.Equal(Color.FromArgb(255, 1, 2, 3), ((LineOptions)Find(tool.ContextSettings, name).Value).Color);
+    });
 }

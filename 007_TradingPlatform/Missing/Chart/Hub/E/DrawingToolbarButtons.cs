@@ -1,6 +1,6 @@
 // Chart centre (h/chartE): the drawing-settings toolbar's buttons, which ChartDrawingSettingsToolbarRenderer builds
 // from the selected drawing's context settings and no file of the repository defines; written from the toolbar's
-// calls: colour buttons (a colour, a pair's two colours, a line's colour) show their colour and open the drawing's
+// calls: colour buttons (a colour, a pair's two colours; a line's colour is src's LineOptionsColorItem) show their colour and open the drawing's
 // settings; an action button runs its action; a boolean button toggles its setting (drawn active while on); a line's
 // width and style and a selector list their values in the toolbar's popup; the clone, copy and lock buttons run the
 // chart's clone-mode, copy and lock commands; the template button opens a menu with the drawing's settings; the
@@ -97,13 +97,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public PairColorSecondToolButton(SettingItemPairColor item) : base(item) => this.GroupButtonSortIndex = 1;
 
         protected override Color Color => (this.SettingItem?.Value as PairColor)?.Color2 ?? Color.Empty;
-    }
-
-    internal sealed class LineColorToolButton : ColorSettingToolButton
-    {
-        public LineColorToolButton(SettingItemLineOptions item) : base(item) => this.GroupButtonSortIndex = 0;
-
-        protected override Color Color => (this.SettingItem?.Value as LineOptions)?.Color ?? Color.Empty;
     }
 
     /// <summary>Runs the setting's action on the drawing.</summary>

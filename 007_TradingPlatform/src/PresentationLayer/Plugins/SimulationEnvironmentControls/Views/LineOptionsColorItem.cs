@@ -3,7 +3,7 @@ using System.Drawing;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 
-namespace PresentationLayer.Plugins.SimulationEnvironmentControls.Views;
+namespace TradingPlatform.PresentationLayer.Plugins.SimulationEnvironmentControls.Views;
 
 /// <summary>
 /// Exposes the colour of a line setting as its own settings entry, shown only while the line
