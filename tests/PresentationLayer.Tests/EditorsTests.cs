@@ -46,8 +46,8 @@ public class EditorsTests
         int changes = 0;
         editor.ValueChanged += _ => changes++;
 
-        // the user clicks the custom hotkey's key, then presses Ctrl+F5
-        var click = page.Handlers.Single(h => h.Key.Event == "onclick" && h.Key.Id.EndsWith("_key")).Value;
+        // the user clicks the custom hotkey's row, then presses Ctrl+F5
+        var click = page.Handlers.Single(h => h.Key.Event == "{Resources.넍넛}" && !h.Key.Id.EndsWith("_save")).Value;
         click("", null);
         var keyDown = page.Handlers[("{냖넑}", "{너냈}")];
         var keyUp = page.Handlers[("{냖넑}", "{냖낵}")];

@@ -11,7 +11,7 @@ namespace 넎;
 /// Row for one hotkey: shows the key combination as modifier chips followed by the key, or an empty
 /// placeholder when nothing is bound.
 /// </summary>
-class HotkeyItemViewController : TemplateViewController
+partial class HotkeyItemViewController : TemplateViewController
 {
   public HotkeyInformation HotkeyInformation { get; private set; }
 
