@@ -7,10 +7,19 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 namespace Panels.Tests;
 
 // 007's chart classes in place of the ones written for them (h/chart20), on the VWAP tests' headless chart.
-public class ChartTwinsTests
+public class ChartTwinsTests : IDisposable
 {
-    private static Chart OpenChart(string symbol) =>
-        (Chart)typeof(VwapChartTests).GetMethod("OpenChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, [VwapTestVendor.Symbol(symbol)])!;
+    private readonly List<Chart> charts = new();
+
+    // the charts are disposed after each test, so their timers and calculations don't load the tests that follow
+    public void Dispose() => this.charts.ForEach(c => c.Dispose());
+
+    private Chart OpenChart(string symbol)
+    {
+        var chart = (Chart)typeof(VwapChartTests).GetMethod("OpenChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, [VwapTestVendor.Symbol(symbol)])!;
+        this.charts.Add(chart);
+        return chart;
+    }
 
     private static void Draw(Chart chart) =>
         typeof(VwapChartTests).GetMethod("Draw", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, [chart, Color.Red]);
