@@ -669,9 +669,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // and no null check, so this step must come first.
                     foreach (var zero in imbalanceDataManager.ZeroAndUnfinishedImbalances.Where(t => t.Key >= curCacheRange.First().Time && t.Key <= curCacheRange.Last().Time))
                     {
-                        if (!eventsData.ZeroAndUnfinishedImbalances.TryGetValue(zero.Key, out var v))
+                        if (!eventsData.Bars.TryGetValue(zero.Key, out var v))
                         {
-                            eventsData.ZeroAndUnfinishedImbalances[zero.Key] = v = new BarBasedZones();
+                            eventsData.Bars[zero.Key] = v = new BarBasedZones();
                             if (imbalanceDataManager.ZeroAndUnfinishedImbalances.TryGetValue(zero.Key, out var saved))
                             {
                                 v.HasTopUnfinishedAuction = saved.HasTopUnfinishedAuction;
@@ -691,8 +691,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         {
                             var imbalanceStyle = settings.SortedImbalanceLevelStyles[imbalance.ImbalanceColoringIndex];
                             var color = imbalance.Type == ImbalanceZoneType.Buy ? imbalanceStyle.BuyTextColor : imbalanceStyle.SellTextColor;
-                            eventsData.ZeroAndUnfinishedImbalances.TryGetValue(stacked.Key, out var v);
-                            v.BarZones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
+                            eventsData.Bars.TryGetValue(stacked.Key, out var v);
+                            v.Zones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
                         }
                     }
                     foreach (var stacked in imbalanceDataManager.RealTimeZones.Where(t => t.Key >= curCacheRange.First().Time && t.Key <= curCacheRange.Last().Time))
@@ -701,8 +701,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         {
                             var imbalanceStyle = settings.SortedImbalanceLevelStyles[imbalance.ImbalanceColoringIndex];
                             var color = imbalance.Type == ImbalanceZoneType.Buy ? imbalanceStyle.BuyTextColor : imbalanceStyle.SellTextColor;
-                            eventsData.ZeroAndUnfinishedImbalances.TryGetValue(stacked.Key, out var v);
-                            v.BarZones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
+                            eventsData.Bars.TryGetValue(stacked.Key, out var v);
+                            v.Zones.Add(new ImbalanceLabelData(imbalance.Type, imbalance.BottomPrice, imbalance.TopPrice, color, imbalanceStyle.UseScalingFont, imbalanceStyle.FontManager, imbalanceStyle.UseTextColor));
                         }
                     }
                 }
@@ -726,16 +726,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     // Lines start at the right edge of the starting bar, less 3 pixels. If the
                     // start is off the left edge, it is pulled 50 pixels past the edge so the line
                     // cap is not seen.
-                    int lineStartScreenX = (int)(window.PointsConverter.GetScreenX(levelLineInfo.StartTime, null) + barW - 3);
+                    int lineStartScreenX = (int)(window.PointsConverter.GetScreenX(levelLineInfo.TimeStart, null) + barW - 3);
 
                     if (clientRectangle.Left > lineStartScreenX)
                         lineStartScreenX = clientRectangle.Left - 50;
 
                     // An EndTime of long.MaxValue means the line has no end. It runs 50 pixels
                     // past the right edge.
-                    var screenX = levelLineInfo.EndTime == long.MaxValue
+                    var screenX = levelLineInfo.TimeEnd == long.MaxValue
                         ? clientRectangle.Right + 50
-                        : (int)window.PointsConverter.GetScreenX(levelLineInfo.EndTime, null);
+                        : (int)window.PointsConverter.GetScreenX(levelLineInfo.TimeEnd, null);
 
                     var lineEndScreenX = screenX;
                     // Lines shorter than one bar width are not drawn.
