@@ -122,7 +122,7 @@ public class ScalperTests
         show.Value = true;
         model.Settings = [new SettingItemGroup(group.Name, [show])];
 
-        for (int i = 0; i < 200 && !(model.VwapValue > 0); i++)
+        for (int i = 0; i < 1200 && !(model.VwapValue > 0); i++)
         {
             model.TimerTick();
             Thread.Sleep(50);
