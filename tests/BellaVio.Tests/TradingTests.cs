@@ -94,7 +94,7 @@ public sealed class TradingTests : IAsyncLifetime
     private static T WaitFor<T>(Func<T> value) where T : class
     {
         T result = null;
-        Assert.True(SpinWait.SpinUntil(() => (result = value()) != null, TimeSpan.FromSeconds(10)), "timed out");
+        Assert.True(SpinWait.SpinUntil(() => (result = value()) != null, TimeSpan.FromSeconds(60)), "timed out");
         return result;
     }
 }

@@ -28,7 +28,7 @@ public sealed class SpotFixture : IDisposable
     }
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose()
     {

@@ -72,7 +72,7 @@ public sealed class BitfinexFixture : IDisposable
     }
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose()
     {

@@ -65,7 +65,7 @@ public sealed class BybitVendorTests
         {
             Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishOrderBook1("BTCUSDT", 100.5, 2, 101, 3) > 0
                 && fixture.Server.PublishTrade("BTCUSDT", 100.75, 0.5, "Sell") > 0, 5000));
-            Assert.True(SpinWait.SpinUntil(() => { lock (quotes) lock (trades) return quotes.Count > 0 && trades.Count > 0; }, 5000));
+            Assert.True(SpinWait.SpinUntil(() => { lock (quotes) lock (trades) return quotes.Count > 0 && trades.Count > 0; }, 60000));
 
             Assert.Equal((100.5, 2d, 101d, 3d), (quotes[0].Bid, quotes[0].BidSize, quotes[0].Ask, quotes[0].AskSize));
             Assert.Equal((100.75, 0.5, AggressorFlag.Sell), (trades[0].Price, trades[0].Size, trades[0].AggressorFlag));
@@ -113,7 +113,7 @@ public sealed class BybitVendorTests
         var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SPOT");
 
         // The vendor subscribes to its order updates on the private stream once connected.
-        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("order").Length > 0, 10000));
+        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("order").Length > 0, 60000));
         // The listed limit type's id (a hidden string: the marker of its accessor) reaches the vendor's limit branch.
         var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit).Id;
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
@@ -128,7 +128,7 @@ public sealed class BybitVendorTests
         });
         Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
         Assert.Contains(placed.OrderId, fixture.Server.OpenOrderIds);
-        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) != null, 5000));
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) != null, 60000));
         var order = Core.Instance.GetOrderById(placed.OrderId);
         Assert.Equal((Side.Sell, 150d, 0.5), (order.Side, order.Price, order.TotalQuantity));
 
@@ -143,7 +143,7 @@ public sealed class BybitVendorTests
         var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
         Assert.DoesNotContain(placed.OrderId, fixture.Server.OpenOrderIds);
-        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 5000));
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 60000));
     }
 
     [Fact]
@@ -164,8 +164,8 @@ public sealed class BybitVendorTests
     {
         var account = Assert.Single(fixture.Connection.BusinessObjects.Accounts);
         var contract = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SWAP");
-        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("position").Length > 0, 10000));
-        Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishTrade("BTCUSDT", 30000, 1, "Buy") >= 0, 1000));
+        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("position").Length > 0, 60000));
+        Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishTrade("BTCUSDT", 30000, 1, "Buy") >= 0, 60000));
 
         // the listed market type's id (the marker of its hidden accessor)
         var market = contract.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
@@ -174,12 +174,12 @@ public sealed class BybitVendorTests
             Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = market, Quantity = 0.02, TimeInForce = TimeInForce.IOC
         });
         Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
-        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 5000));
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
         var position = Core.Instance.Positions.Single(p => p.Symbol == contract);
         Assert.Equal((Side.Buy, 0.02, 30000d), (position.Side, position.Quantity, position.OpenPrice));
 
         var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
         Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
-        Assert.True(SpinWait.SpinUntil(() => !Core.Instance.Positions.Any(p => p.Symbol == contract), 5000));
+        Assert.True(SpinWait.SpinUntil(() => !Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
     }
 }

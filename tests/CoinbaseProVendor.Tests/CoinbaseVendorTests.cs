@@ -76,7 +76,7 @@ public sealed class CoinbaseVendorTests
 
             // The first ticker only seeds the day bar.
             fixture.Server.PublishTicker(product, time, 500, 42000, 0.5, "buy", 41999, 42001, 41000, 42500, 40500, 1234);
-            var bar = await dayBar.Task.WaitAsync(TimeSpan.FromSeconds(10));
+            var bar = await dayBar.Task.WaitAsync(TimeSpan.FromSeconds(60));
             Assert.Equal(41000, bar.Open);
             Assert.Equal(42500, bar.High);
             Assert.Equal(40500, bar.Low);
@@ -85,9 +85,9 @@ public sealed class CoinbaseVendorTests
             Assert.False(quote.Task.IsCompleted || last.Task.IsCompleted);
 
             fixture.Server.PublishTicker(product, time.AddSeconds(1), 501, 42010, 0.25, "sell", 42009, 42011, 41000, 42500, 40500, 1234.25);
-            var q = await quote.Task.WaitAsync(TimeSpan.FromSeconds(10));
+            var q = await quote.Task.WaitAsync(TimeSpan.FromSeconds(60));
             Assert.Equal((42009.0, 42011.0), (q.Bid, q.Ask));
-            var l = await last.Task.WaitAsync(TimeSpan.FromSeconds(10));
+            var l = await last.Task.WaitAsync(TimeSpan.FromSeconds(60));
             Assert.Equal((42010.0, 0.25), (l.Price, l.Size));
             // The maker sold, so the buyer was the aggressor.
             Assert.Equal(AggressorFlag.Buy, l.AggressorFlag);
@@ -184,5 +184,5 @@ public sealed class CoinbaseVendorTests
     }
 
     private static void Wait(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 }

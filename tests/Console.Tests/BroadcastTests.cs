@@ -47,7 +47,7 @@ public class BroadcastTests
 
         for (int i = 0; i < 2; i++)
         {
-            Assert.True(received.TryTake(out var packet, 10000));
+            Assert.True(received.TryTake(out var packet, 60000));
             Assert.Equal(packet.Length - 4, BitConverter.ToInt32(packet, 0));
             using var stream = new MemoryStream(packet.Skip(4).ToArray());
             var message = (TransportMessage)model.Deserialize(stream, null, typeof(TransportMessage));

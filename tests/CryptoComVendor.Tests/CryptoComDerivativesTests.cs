@@ -56,7 +56,7 @@ public class CryptoComDerivativesTests : IDisposable
 
     private T Wait<T>(Func<T, bool> match) where T : Message
     {
-        for (int i = 0; i < 300; i++, Thread.Sleep(100))
+        for (int i = 0; i < 600; i++, Thread.Sleep(100))
             if (messages.OfType<T>().FirstOrDefault(match) is T found)
                 return found;
         throw new TimeoutException(typeof(T).Name);

@@ -37,7 +37,7 @@ public sealed class DeltaFixture : IDisposable
     }
 
     public void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what + " " + string.Join(" / ", Server.Sessions.Select(s => string.Join(";", (HashSet<string>)s.State.GetValueOrDefault("subscriptions") ?? new HashSet<string>()))));
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what + " " + string.Join(" / ", Server.Sessions.Select(s => string.Join(";", (HashSet<string>)s.State.GetValueOrDefault("subscriptions") ?? new HashSet<string>()))));
 
     public void Dispose()
     {

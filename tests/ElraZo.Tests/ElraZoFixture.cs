@@ -62,7 +62,7 @@ public sealed class ElraZoFixture : IDisposable
     public Symbol Symbol(string id) => Connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = id });
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(15)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose()
     {

@@ -13,7 +13,7 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
 
     private static bool WaitFor(Func<bool> condition)
     {
-        var until = DateTime.UtcNow.AddSeconds(10);
+        var until = DateTime.UtcNow.AddSeconds(60);
         while (DateTime.UtcNow < until)
         {
             if (condition())

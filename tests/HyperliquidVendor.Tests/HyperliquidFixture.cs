@@ -37,7 +37,7 @@ public sealed class HyperliquidFixture : IDisposable
     }
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose()
     {

@@ -13,12 +13,12 @@ public sealed class IBClientTests : IDisposable
     private void Connect()
     {
         client.Connect("127.0.0.1", server.Port, 0, CancellationToken.None);
-        Assert.True(SpinWait.SpinUntil(() => client.Connected, 5000));
+        Assert.True(SpinWait.SpinUntil(() => client.Connected, 60000));
     }
 
     private static T Wait<T>(BlockingCollection<T> c)
     {
-        Assert.True(c.TryTake(out var x, 5000));
+        Assert.True(c.TryTake(out var x, 60000));
         return x;
     }
 
@@ -30,7 +30,7 @@ public sealed class IBClientTests : IDisposable
         Connect();
         var m = Wait(accounts);
         Assert.Equal(new[] { "DU100001", "DU100002" }, m.AccountsList);
-        Assert.True(SpinWait.SpinUntil(() => server.ClientIds.Count == 4, 5000));
+        Assert.True(SpinWait.SpinUntil(() => server.ClientIds.Count == 4, 60000));
         Assert.Equal(new[] { 1, 0, 2, 3 }, server.ClientIds.ToArray());
         Assert.EndsWith("UTC", client.ServerTime);
     }

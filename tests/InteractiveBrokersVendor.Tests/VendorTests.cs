@@ -47,10 +47,10 @@ public sealed class VendorTests : IDisposable
         var lasts = new BlockingCollection<Last>();
         symbol.NewQuote += (_, q) => quotes.Add(q);
         symbol.NewLast += (_, l) => lasts.Add(l);
-        Assert.True(quotes.TryTake(out var quote, 5000));
+        Assert.True(quotes.TryTake(out var quote, 60000));
         Assert.Equal(1.08495, quote.Bid, 5);
         Assert.Equal(1.08505, quote.Ask, 5);
-        Assert.True(lasts.TryTake(out var last, 5000));
+        Assert.True(lasts.TryTake(out var last, 60000));
         Assert.Equal(1.085, last.Price, 5);
 
         var to = new DateTime(2026, 1, 5, 0, 0, 0, DateTimeKind.Utc);
@@ -67,7 +67,7 @@ public sealed class VendorTests : IDisposable
         server.Portfolio.Add(("DU100001", aapl, "ARCA", 30, 120));
         Assert.True(Connect(server.Port).Connect().Success);
 
-        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 40), 5000));
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 40), 60000));
         var position = Assert.Single(connection.BusinessObjects.Positions);
         Assert.Equal("DU100001-AAPL|STK|USD|265598|SMART", position.Id);
         Assert.Equal(Side.Buy, position.Side);

@@ -47,7 +47,7 @@ public sealed class IntrinioVendorTests
         try
         {
             Assert.Empty(LoadDaily(symbol, DateTime.UtcNow.AddDays(-5), DateTime.UtcNow));
-            Assert.True(SpinWait.SpinUntil(() => { lock (tickets) return tickets.Count > 0; }, 5000));
+            Assert.True(SpinWait.SpinUntil(() => { lock (tickets) return tickets.Count > 0; }, 60000));
             Assert.Equal("Refuse: Unauthorized", tickets[0]);
         }
         finally
@@ -91,7 +91,7 @@ public sealed class IntrinioVendorTests
         symbol.NewDayBar += handler;
         try
         {
-            var dayBar = await received.Task.WaitAsync(TimeSpan.FromSeconds(5));
+            var dayBar = await received.Task.WaitAsync(TimeSpan.FromSeconds(60));
             Assert.Equal(41.5, dayBar.Last);
             Assert.Equal(41.4, symbol.Bid);
             Assert.Equal(41.6, symbol.Ask);

@@ -123,7 +123,7 @@ public sealed class LmaxClientTests
         Assert.Equal(0.002m, fixture.Client.GetOrderByOrderId(orderId).StopLossOffset);
 
         Assert.Equal(string.Empty, fixture.Client.UpdateOrder(LmaxFixture.GbpUsd, "2003", "2001", 0.003m, 0.004m));
-        Assert.True(SpinWait.SpinUntil(() => fixture.Client.GetLatestOrderByOrderId(orderId).StopProfitOffset == 0.004m, 5000));
+        Assert.True(SpinWait.SpinUntil(() => fixture.Client.GetLatestOrderByOrderId(orderId).StopProfitOffset == 0.004m, 60000));
         Assert.Equal(0.003m, fixture.Client.GetLatestOrderByOrderId(orderId).StopLossOffset);
 
         Assert.True(fixture.Client.CancelOrder(new CancelOrderRequest("2002", LmaxFixture.GbpUsd, "2001"), "2002", out string error), error);

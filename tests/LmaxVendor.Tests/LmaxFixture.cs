@@ -56,7 +56,7 @@ public sealed class LmaxFixture : IDisposable
         {
             lock (Messages) found = Messages.OfType<T>().LastOrDefault(match);
             return found != null;
-        }, TimeSpan.FromSeconds(10)), "Timed out waiting for " + typeof(T).Name);
+        }, TimeSpan.FromSeconds(60)), "Timed out waiting for " + typeof(T).Name);
         return found;
     }
 

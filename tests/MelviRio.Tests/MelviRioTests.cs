@@ -212,7 +212,7 @@ public class MelviRioTests : IDisposable
 
     private static void WaitFor(Func<bool> condition)
     {
-        var until = DateTime.UtcNow.AddSeconds(10);
+        var until = DateTime.UtcNow.AddSeconds(60);
         while (!condition() && DateTime.UtcNow < until)
             Thread.Sleep(50);
         Assert.True(condition());

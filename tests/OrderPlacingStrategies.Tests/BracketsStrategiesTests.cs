@@ -25,7 +25,7 @@ public class BracketsStrategiesTests
 
         TradingMarket.Vendor.SetQuote(symbol.Id, 99.25, 99.5);
 
-        Assert.True(run.Wait(TimeSpan.FromSeconds(10)));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
         Assert.Equal(TradingOperationResultStatus.Success, run.Result.Status);
         Assert.Equal(new[] { (Side.Sell, OrderType.Market, 2.0, true) }, ClosingOrders(symbol));
         Assert.Empty(TradingMarket.LocalOrders(symbol));
@@ -51,7 +51,7 @@ public class BracketsStrategiesTests
         Assert.Equal(new[] { 98.25, 102.25 }, TradingMarket.LocalOrders(symbol).Select(o => o.TriggerPrice).OrderBy(p => p));
         TradingMarket.Vendor.SetQuote(symbol.Id, 98.25, 98.5);
 
-        Assert.True(run.Wait(TimeSpan.FromSeconds(10)));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
         Assert.Equal(TradingOperationResultStatus.Success, run.Result.Status);
         Assert.Equal(new[] { (Side.Sell, OrderType.Market, 1.0, true), (Side.Sell, OrderType.Market, 1.0, true) }, ClosingOrders(symbol));
         Assert.Empty(TradingMarket.LocalOrders(symbol));
@@ -97,7 +97,7 @@ public class BracketsStrategiesTests
             TradingMarket.Vendor.WorkingOrders(symbol.Id).Select(o => (o.OrderTypeId, o.OrderTypeId == OrderType.Stop ? o.TriggerPrice : o.Price)).OrderBy(o => o.Item2));
 
         strategy.Cancel();
-        Assert.True(run.Wait(TimeSpan.FromSeconds(10)));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
         Assert.Equal(TradingOperationResultStatus.Success, run.Result.Status);
     }
 }

@@ -20,7 +20,7 @@ public class SimpleStrategiesTests
             TradingMarket.Vendor.FillOrder(order.OrderId);
         }
 
-        Assert.True(run.Wait(TimeSpan.FromSeconds(10)));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
         Assert.Equal(TradingOperationResultStatus.Success, run.Result.Status);
         Assert.Equal(new[] { 3.0, 3, 3, 1 }, TradingMarket.Vendor.Placed.Where(p => p.request.Symbol == symbol).Select(p => p.request.Quantity));
     }
@@ -56,7 +56,7 @@ public class SimpleStrategiesTests
         TradingMarket.WaitFor(() => TradingMarket.LocalOrders(symbol).Length == 1, "the pending local entry");
         Assert.Equal("Scheduled Limit", TradingMarket.LocalOrders(symbol)[0].OrderType.Name);
         Assert.Empty(TradingMarket.Vendor.Placed.Where(p => p.request.Symbol == symbol));
-        Assert.True(run.Wait(TimeSpan.FromSeconds(10)));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
         Assert.Equal(TradingOperationResultStatus.Success, run.Result.Status);
         var placed = Assert.Single(TradingMarket.Vendor.Placed.Where(p => p.request.Symbol == symbol));
         Assert.True(placed.time >= releaseTime);

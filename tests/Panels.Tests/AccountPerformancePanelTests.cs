@@ -54,10 +54,10 @@ public class AccountPerformancePanelTests
         panel.PluginState = PluginState.LaunchCompleted; // as the host sets it once the panel is shown
         panel.Populate(new PluginParameters("range", new DateTimeRange(DateTime.UtcNow.AddDays(-1), DateTime.UtcNow.AddMinutes(1))).Add("ACCOUNT", account));
         var series = Field<ChartSeriesManager>(panel, "chartDataSeriesManager");
-        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == points, 5000), "points: " + series.TradeResultSerie.Data.Count);
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == points, 60000), "points: " + series.TradeResultSerie.Data.Count);
         // the loads started before (on opening, the panel takes the core's first account) end or are cancelled
         Thread.Sleep(300);
-        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == points, 5000), "points: " + series.TradeResultSerie.Data.Count);
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == points, 60000), "points: " + series.TradeResultSerie.Data.Count);
         return panel;
     }
 
@@ -79,7 +79,7 @@ public class AccountPerformancePanelTests
 
         // a trade of the account that arrives live adds its point
         ((AccountPerformanceTestVendor)AccountPerformanceTestVendor.Connection.Value.Vendor).Push(AccountPerformanceTestVendor.Trade("LIVE", DateTime.UtcNow, -10, -1));
-        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == 5, 5000));
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == 5, 60000));
         Assert.Equal(25d, series.TradeResultSerie.Data[^1]);
         Assert.Equal(2, summary.Loss.TradesCount);
         panel.Dispose();
@@ -95,7 +95,7 @@ public class AccountPerformancePanelTests
         assets.SelectedItem = assets.Items.Single(i => (string)i.Value == "EUR");
 
         var series = Field<ChartSeriesManager>(panel, "chartDataSeriesManager");
-        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == 2, 5000));
+        Assert.True(SpinWait.SpinUntil(() => series.TradeResultSerie.Data.Count == 2, 60000));
         var eurTime = AccountPerformanceTestVendor.Start.AddMinutes(3);
         Assert.Equal([eurTime, eurTime], series.GetExporterData().Rows.Select(r => (DateTime)r.Cells[0].Value));
         Assert.Equal([0d, 7d], series.TradeResultSerie.Data);

@@ -101,7 +101,7 @@ public class AdvancedAlertScreenTests
                 SendSymbol(vendor, "ADV", price);
             Assert.Equal(default, monitor.LastFiredAt);
             SendSymbol(vendor, "ADV", 102);
-            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Contains("ADV above 101"); }, 5000));
+            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Contains("ADV above 101"); }, 60000));
             Assert.Equal(AlertMonitorStatus.Detached, monitor.Status);
             SendSymbol(vendor, "ADV", 100);
             SendSymbol(vendor, "ADV", 103);

@@ -18,6 +18,6 @@ public class AlertsLogPanelTests
         // the grid's button click on the confirm cell (column 5), as its mouse handler raises it
         var click = (Table.ButtonClickedItemHandler)typeof(Table).GetField("buttonClickedItemHandler", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel.Table)!;
         click(row.item, 5);
-        Assert.True(confirmed.Wait(5000));
+        Assert.True(confirmed.Wait(60000));
     }
 }

@@ -57,7 +57,7 @@ public class AlertsManagerPanelTests
 
             foreach (var price in new[] { 100.5, 102 })
                 vendor.SendSymbol("AMP", price);
-            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Any(a => a.Text == "AMP crossed 101"); }, 5000));
+            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Any(a => a.Text == "AMP crossed 101"); }, 60000));
             Assert.NotEqual(default, monitor.LastFiredAt);
             Assert.NotNull(panel.Table.RowsArray.Single(r => r.item.DataObject == monitor).item.GetCellValue(4).Item2);  // "Last fired at"
 

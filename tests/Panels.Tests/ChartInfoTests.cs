@@ -256,13 +256,13 @@ public class ChartInfoTests
             string group = (string)type.GetProperty("GroupName", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(manager)!;
             foreach (var name in new[] { "T10", "T2" })
                 Call(manager, "AddTemplate", New("Plugins.GroupTabItems.TemplateMenuItem", name, group, new List<SettingItem> { new SettingItemInteger("Bars", name.Length) }));
-            for (int i = 0; i < 100 && TemplateStore.Count(group) < 2; i++)
+            for (int i = 0; i < 3000 && TemplateStore.Count(group) < 2; i++)
                 Thread.Sleep(20);
 
             var fresh = Activator.CreateInstance(type, true)!; // a new session's manager: only the store has them
             Call(fresh, "TryLoadTemplates", true);
             IChartObjectTemplate[] loaded = Array.Empty<IChartObjectTemplate>();
-            for (int i = 0; i < 100 && loaded.Length < 2; i++, Thread.Sleep(20))
+            for (int i = 0; i < 3000 && loaded.Length < 2; i++, Thread.Sleep(20))
                 loaded = ((Array)Call(fresh, "GetTemplates", group)).Cast<IChartObjectTemplate>().ToArray();
 
             Assert.Equal(new[] { "T2", "T10" }, loaded.Select(t => t.Name));

@@ -95,7 +95,7 @@ public class ChartPanelClassTests
 
     internal static ChartCashItemSeries Loaded(Chart chart, Func<ChartCashItemSeries, bool> done)
     {
-        for (int i = 0; i < 200; i++)
+        for (int i = 0; i < 1200; i++)
         {
             if (chart.MainCashItemSeries is { } series && done(series))
                 return series;

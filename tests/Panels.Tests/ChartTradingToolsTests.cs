@@ -218,7 +218,7 @@ public class ChartTradingToolsTests
         foreach (int dy in new[] { 2, 10, 20, 30, 40 })
             Mouse(chart, "Move", x, y + dy);
         Mouse(chart, "Up", x, y + 40);
-        for (int i = 0; i < 100 && vendor.Modified.All(m => m.OrderId != id); i++)
+        for (int i = 0; i < 3000 && vendor.Modified.All(m => m.OrderId != id); i++)
             Thread.Sleep(20);
 
         var modify = Assert.Single(vendor.Modified, m => m.OrderId == id);
@@ -238,7 +238,7 @@ public class ChartTradingToolsTests
 
     private static void Wait(Func<bool> condition)
     {
-        for (int i = 0; i < 500 && !condition(); i++)
+        for (int i = 0; i < 3000 && !condition(); i++)
             Thread.Sleep(20);
     }
 

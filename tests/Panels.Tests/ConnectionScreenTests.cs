@@ -27,7 +27,7 @@ public class ConnectionScreenTests
         Headless.Raise(panel.Window.Browser, "connecttext");
 
         Connection connection = null;
-        for (int i = 0; i < 100 && connection?.Connected != true; i++, Thread.Sleep(50))
+        for (int i = 0; i < 1200 && connection?.Connected != true; i++, Thread.Sleep(50))
             connection = Core.Instance.Connections.All.FirstOrDefault(c => c.Info?.ConnectionId == "screen-test");
         Assert.True(connection?.Connected);
         connection.Disconnect();

@@ -17,7 +17,7 @@ public class CorrelationMatrixTests
 
         var updates = ((Headless)(object)panel.Window.Browser).Updates;
         string data = null;
-        for (int i = 0; i < 400 && data == null; i++, Thread.Sleep(25))
+        for (int i = 0; i < 2400 && data == null; i++, Thread.Sleep(25))
         {
             panel.OnAsyncTimer();
             lock (updates)

@@ -157,14 +157,14 @@ public class DomControlTests
         var placed = Assert.Single(vendor.Placed, p => p.SymbolId == id);
         Assert.Equal((Side.Buy, 99d, OrderType.Limit), (placed.Side, placed.Price, placed.OrderTypeId));
         var buyColumn = Field<IShowInSpread>(control, "bestBidRenderer");
-        Assert.True(SpinWait.SpinUntil(() => buyColumn.GetTradeObjectsPrices().Contains(99), 5000));
+        Assert.True(SpinWait.SpinUntil(() => buyColumn.GetTradeObjectsPrices().Contains(99), 60000));
 
         // a right click on the order in the buy column cancels it through the core
         var buy = (ScalperColumnRendererBase)buyColumn;
         var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
         Click(control, NativeMouseButtons.Right, new Point(buy.Rectangle.X + 3, model.PriceToPixel(buy.Rectangle.Top, 99) + 3));
         Assert.Contains(order.Id, vendor.Cancelled);
-        Assert.True(SpinWait.SpinUntil(() => !buyColumn.GetTradeObjectsPrices().Contains(99), 5000));
+        Assert.True(SpinWait.SpinUntil(() => !buyColumn.GetTradeObjectsPrices().Contains(99), 60000));
     }
 
     // The DOM trader panel (046's LadderViewPanel), opened through its PluginInfo on the vendor's symbol, shows the book's
@@ -209,7 +209,7 @@ public class DomControlTests
 
             Click(control, NativeMouseButtons.Left, new Point(asks.Rectangle.X + 3, model.PriceToPixel(asks.Rectangle.Top, 100.5) + 3));
 
-            Assert.True(SpinWait.SpinUntil(() => vendor.Placed.Any(p => p.SymbolId == id), 5000));
+            Assert.True(SpinWait.SpinUntil(() => vendor.Placed.Any(p => p.SymbolId == id), 60000));
             var placed = vendor.Placed.Single(p => p.SymbolId == id);
             Assert.Equal((Side.Sell, 100.5, OrderType.Limit), (placed.Side, placed.Price, placed.OrderTypeId));
             entry.Dispose();

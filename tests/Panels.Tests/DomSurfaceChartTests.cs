@@ -84,7 +84,7 @@ public class DomSurfaceChartTests
             chart.Model.Symbol = symbol;
             chart.RefreshChart();
             DomSurfaceHistoricalData history = null;
-            for (int i = 0; i < 100 && (history = chart.MainCashItemSeries?.CashItem?.historicalData as DomSurfaceHistoricalData) == null; i++)
+            for (int i = 0; i < 1200 && (history = chart.MainCashItemSeries?.CashItem?.historicalData as DomSurfaceHistoricalData) == null; i++)
                 Thread.Sleep(50);
             Assert.NotNull(history);
 

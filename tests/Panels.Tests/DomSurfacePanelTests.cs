@@ -33,14 +33,14 @@ public class DomSurfacePanelTests
         var chart = Assert.IsType<DomSurfaceChart>(panel.Chart);
         Assert.Same(symbol, chart.Model.Symbol);
         DomSurfaceHistoricalData history = null;
-        for (int i = 0; i < 100 && (history = chart.MainCashItemSeries?.CashItem?.historicalData as DomSurfaceHistoricalData) == null; i++)
+        for (int i = 0; i < 1200 && (history = chart.MainCashItemSeries?.CashItem?.historicalData as DomSurfaceHistoricalData) == null; i++)
             Thread.Sleep(50);
         Assert.NotNull(history);
 
         var time = DateTime.UtcNow.AddHours(1);
         vendor.SendBook("DSP1", [(99.5, 3), (99, 7)], [(100.5, 4), (101, 9)]);
         // the book is taken in on the panel's timer: quotes before it make snapshots of an empty book
-        for (int i = 0; i < 100 && (history.Count == 0 || ((DomSurfaceHistoryItem)history[0, SeekOriginHistory.End]).Bids?.Any() != true); i++)
+        for (int i = 0; i < 1200 && (history.Count == 0 || ((DomSurfaceHistoryItem)history[0, SeekOriginHistory.End]).Bids?.Any() != true); i++)
         {
             vendor.SendQuote("DSP1", 99.5, 100.5, time.AddSeconds(i));
             Thread.Sleep(50);

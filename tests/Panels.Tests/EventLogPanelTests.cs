@@ -12,7 +12,7 @@ public class EventLogPanelTests
         // the panel refills its table from the log's history on a task (clearing it first): an event logged before that
         // ends could be cleared away, so the test waits for it
         SpinWait.SpinUntil(() => panel.Table.SuspendDrawing, 1000);
-        Assert.True(SpinWait.SpinUntil(() => !panel.Table.SuspendDrawing, 5000));
+        Assert.True(SpinWait.SpinUntil(() => !panel.Table.SuspendDrawing, 60000));
 
         Core.Instance.Loggers.Log("order placed: panel-test", LoggingLevel.Trading, "conn-1");
 

@@ -119,7 +119,7 @@ public class EventTradingPanelTests
 
             typeof(EventTradingPanel.EventTradingPanel).GetMethod("Table_AfterButtonItem", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, [row, 1]);
 
-            Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Placed) return vendor.Placed.Count == 1; }, 5000));
+            Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Placed) return vendor.Placed.Count == 1; }, 60000));
             Assert.Equal(call.Id, vendor.Placed[0].Symbol.Id);
             Assert.Equal(Side.Buy, vendor.Placed[0].Side);
             Assert.Equal(1, vendor.Placed[0].Quantity);

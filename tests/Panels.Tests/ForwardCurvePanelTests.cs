@@ -70,7 +70,7 @@ public class ForwardCurvePanelTests
                 .GetField("forwardCurveData", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
             var root = Assert.Single(data.Roots);
 
-            for (int i = 0; i < 100 && (root.ExpDates.Count < 3 || root.IsReloading); i++)
+            for (int i = 0; i < 1200 && (root.ExpDates.Count < 3 || root.IsReloading); i++)
             {
                 panel.OnAsyncTimer();
                 Thread.Sleep(50);

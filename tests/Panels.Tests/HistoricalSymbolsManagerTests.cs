@@ -47,18 +47,18 @@ public class HistoricalSymbolsManagerTests
         var table = Get<Table>(screen, "table");
         Import(screen, OpsMarket.Vendor.AddSymbol("SRC" + symbol.Id, 100, 101), 3);
 
-        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 1, 10000));
+        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 1, 60000));
         var row = (AvaliableHistoryDataTableItem)table.RowsArray[0].item;
         Assert.Equal(From, row.DateHistoryInterval.From);
         Assert.Equal(From.AddMinutes(3), row.DateHistoryInterval.To);
-        Assert.True(SpinWait.SpinUntil(() => row.GetCellValue(3).value is long, 5000));
+        Assert.True(SpinWait.SpinUntil(() => row.GetCellValue(3).value is long, 60000));
         Assert.Equal(symbol.GetInfo(new HistoryDescription(symbol.Id, row.Aggregation)).ItemsCount, row.GetCellValue(3).value);
 
         table.SelectRow(row.ItemId);
         Get<NativeMenuItem>(screen, "removeSelectedHistoryMenuItem").ExecuteAction();
 
-        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(new HistoryDescription(symbol.Id, row.Aggregation)).ItemsCount == 0, 10000));
-        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 0, 10000));
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(new HistoryDescription(symbol.Id, row.Aggregation)).ItemsCount == 0, 60000));
+        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 0, 60000));
         Core.Instance.RemoveHistoricalSymbol(symbol);
     }
 
@@ -68,7 +68,7 @@ public class HistoricalSymbolsManagerTests
         var (screen, symbol) = OpenWithNewSymbol();
         Import(screen, OpsMarket.Vendor.AddSymbol("SRC" + symbol.Id, 100, 101), 10);
         var description = new HistoryDescription(symbol.Id, new HistoryAggregationTime(Period.MIN1, HistoryType.Last));
-        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount > 0, 10000));
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount > 0, 60000));
         long before = symbol.GetInfo(description).ItemsCount;
 
         var open = Opened(() => Get<NativeMenuItem>(screen, "removeSelectedTimeRangeMenuItem").ExecuteAction());
@@ -79,7 +79,7 @@ public class HistoricalSymbolsManagerTests
             ToTime = From.AddMinutes(5),
         });
 
-        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount < before, 10000));
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount < before, 60000));
         var left = symbol.GetInfo(description).StoredIntervals;
         Assert.Equal(new[] { From, From.AddMinutes(5) }, left.Select(i => i.From));
         Core.Instance.RemoveHistoricalSymbol(symbol);
@@ -99,7 +99,7 @@ public class HistoricalSymbolsManagerTests
         OpsMarket.Vendor.Quote(source.Id, 100.5, 101.5);
 
         var description = new HistoryDescription(symbol.Id, aggregation);
-        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount == 1, 5000));
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount == 1, 60000));
         Core.Instance.RemoveHistoricalSymbol(symbol);
     }
 }

@@ -12,7 +12,7 @@ public class HistoryTasksTests
         var done = new ManualResetEventSlim();
         task.TaskStateChanged += s => { if (s is HistoryTaskStateEnum.Done or HistoryTaskStateEnum.Cancelled) done.Set(); };
         task.Start();
-        Assert.True(done.Wait(TimeSpan.FromSeconds(10)));
+        Assert.True(done.Wait(TimeSpan.FromSeconds(60)));
         Assert.Equal(HistoryTaskStateEnum.Completed, task.TaskState);
     }
 

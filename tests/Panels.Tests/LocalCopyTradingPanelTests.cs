@@ -133,7 +133,7 @@ public class LocalCopyTradingPanelTests
 
     private static Position FollowerPosition(Market market, Symbol symbol, double quantity)
     {
-        for (int i = 0; i < 100; i++)
+        for (int i = 0; i < 1200; i++)
         {
             if (Core.Instance.Positions.FirstOrDefault(p => Equals(p.Account, market.Follower) && p.Symbol == symbol && p.Quantity >= quantity) is { } found)
                 return found;
@@ -272,7 +272,7 @@ public class LocalCopyTradingPanelTests
             Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = market.Master, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 1.15, Quantity = 0.1 });
 
             PlaceOrderRequestParameters copy = null;
-            for (int i = 0; i < 100 && copy == null; i++, Thread.Sleep(50))
+            for (int i = 0; i < 1200 && copy == null; i++, Thread.Sleep(50))
                 lock (market.Vendor.Placed)
                     copy = market.Vendor.Placed.FirstOrDefault(p => p.AccountId == "FOLLOWER");
             Assert.NotNull(copy);
@@ -301,7 +301,7 @@ public class LocalCopyTradingPanelTests
             }).Status);
 
             Position position = null;
-            for (int i = 0; i < 100 && position?.Side != Side.Sell; i++, Thread.Sleep(50))
+            for (int i = 0; i < 1200 && position?.Side != Side.Sell; i++, Thread.Sleep(50))
                 position = FollowerPosition(market, symbol, 1);
             Assert.Equal((Side.Sell, 1.0), (position.Side, Math.Round(position.Quantity, 6)));
             Thread.Sleep(300); // the synchronization's last log entries

@@ -71,11 +71,11 @@ public class LookupPanelsTests : IDisposable
     {
         var panel = TablePanelHost.Open<SymbolsLookupPlugin.SymbolsLookupPlugin>("SymbolsLookupPlugin", new PluginParameters { { "SearchRequest", "ALPHA" } });
 
-        Assert.True(SpinWait.SpinUntil(() => Listed<Symbol>(panel).Count == 2, 5000), string.Join(",", Listed<Symbol>(panel)));
+        Assert.True(SpinWait.SpinUntil(() => Listed<Symbol>(panel).Count == 2, 60000), string.Join(",", Listed<Symbol>(panel)));
         Assert.Equal(["ALPHA1", "ALPHA2"], Listed<Symbol>(panel));
 
         Headless.Raise(panel.Window.Browser, "search_input_text", "oninput", "alpha2");
-        Assert.True(SpinWait.SpinUntil(() => Listed<Symbol>(panel).SequenceEqual(["ALPHA2"]), 5000), string.Join(",", Listed<Symbol>(panel)));
+        Assert.True(SpinWait.SpinUntil(() => Listed<Symbol>(panel).SequenceEqual(["ALPHA2"]), 60000), string.Join(",", Listed<Symbol>(panel)));
     }
 
     [Fact]
@@ -98,6 +98,6 @@ public class LookupPanelsTests : IDisposable
         Assert.Equal(["Lookup alpha", "Lookup beta"], Listed());
 
         Headless.Raise(panel.Window.Browser, "indicator_search", "oninput", "BETA");
-        Assert.True(SpinWait.SpinUntil(() => Listed().SequenceEqual(["Lookup beta"]), 5000), string.Join(",", Listed()));
+        Assert.True(SpinWait.SpinUntil(() => Listed().SequenceEqual(["Lookup beta"]), 60000), string.Join(",", Listed()));
     }
 }

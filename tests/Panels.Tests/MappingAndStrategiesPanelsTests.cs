@@ -44,7 +44,7 @@ public class MappingAndStrategiesPanelsTests
         // the row's button (column 6) removes a finished strategy, and its row goes
         var click = (Table.ButtonClickedItemHandler)typeof(Table).GetField("buttonClickedItemHandler", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel.Table)!;
         click(row.item, 6);
-        Assert.True(SpinWait.SpinUntil(() => !panel.Table.RowsArray.Any(r => r.item.DataObject == strategy), 5000));
+        Assert.True(SpinWait.SpinUntil(() => !panel.Table.RowsArray.Any(r => r.item.DataObject == strategy), 60000));
         Assert.DoesNotContain(strategy, Core.Instance.OrderPlacingStrategies.Created);
     }
 

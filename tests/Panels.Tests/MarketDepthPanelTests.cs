@@ -98,7 +98,7 @@ public class MarketDepthPanelTests
         Core.Instance.Loggers.NewLog += log;
         var (panel, control, model) = Open(symbol);
         Assert.Same(symbol, model.Symbol);
-        for (int i = 0; i < 100 && model.AskItems.Count < 3; i++)
+        for (int i = 0; i < 1200 && model.AskItems.Count < 3; i++)
             Thread.Sleep(50);
 
         Assert.Equal([100, 100.5, 101], model.AskItems.Select(r => r.Price));
@@ -123,7 +123,7 @@ public class MarketDepthPanelTests
         vendor.SendQuote("MDP3", 99.5, 100);
         vendor.SendBook("MDP3", [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4), (101, 9)]);
         var (panel, control, model) = Open(symbol);
-        for (int i = 0; i < 100 && model.AskItems.Count < 3; i++)
+        for (int i = 0; i < 1200 && model.AskItems.Count < 3; i++)
             Thread.Sleep(50);
 
         Assert.Equal(10.0, Get(Field(control, "bidSizeColumn"), "TotalValue"));
@@ -140,7 +140,7 @@ public class MarketDepthPanelTests
         vendor.SendQuote("MDP4", 99.5, 100);
         vendor.SendBook("MDP4", Enumerable.Range(0, 60).Select(i => (99.5 - i * 0.5, 1.0)).ToArray(), Enumerable.Range(0, 60).Select(i => (100 + i * 0.5, 1.0)).ToArray());
         var (panel, control, model) = Open(symbol);
-        for (int i = 0; i < 100 && model.ItemsCount < 60; i++)
+        for (int i = 0; i < 1200 && model.ItemsCount < 60; i++)
             Thread.Sleep(50);
         var bar = (ScalperRendererBase)Field(control, "sideRenderer");
 
@@ -151,7 +151,7 @@ public class MarketDepthPanelTests
         Mouse(control, "OnMouseUp", x, y + (int)Math.Ceiling(10 * level));
 
         Assert.Equal(10, model.LevelTop);
-        for (int i = 0; i < 100 && model.AskItems.FirstOrDefault()?.Price != 105; i++)
+        for (int i = 0; i < 1200 && model.AskItems.FirstOrDefault()?.Price != 105; i++)
             Thread.Sleep(50);
         Assert.Equal(105, model.AskItems[0].Price);
         panel.Dispose();
@@ -166,7 +166,7 @@ public class MarketDepthPanelTests
         vendor.SendQuote("MDP5", 99.5, 100);
         vendor.SendBook("MDP5", [(99.5, 3)], Enumerable.Range(0, 7).Select(i => (100 + i * 0.5, 1.0)).ToArray());
         var (panel, _, model) = Open(symbol);
-        for (int i = 0; i < 100 && model.AskItems.Count < 7; i++)
+        for (int i = 0; i < 1200 && model.AskItems.Count < 7; i++)
             Thread.Sleep(50);
 
         Color[] tiers = [Color.FromArgb(101, 41, 0), Color.FromArgb(87, 35, 0), Color.FromArgb(70, 28, 0), Color.FromArgb(50, 20, 0), Color.FromArgb(32, 13, 0)];

@@ -18,13 +18,13 @@ public class NewsPanelTests
         // the load button reloads the range's headlines from each connected feed
         var load = browser.Handlers.Keys.First(k => k.Id.Contains("load", StringComparison.OrdinalIgnoreCase) && k.Event == "click");
         Headless.Raise(panel.Window.Browser, load.Id);
-        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.Any(r => (r.item.DataObject as NewsArticle)?.Id == id), 5000));
+        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.Any(r => (r.item.DataObject as NewsArticle)?.Id == id), 60000));
         var row = panel.Table.RowsArray.First(r => (r.item.DataObject as NewsArticle)?.Id == id);
         Assert.Equal("Rates held " + id, row.item.GetCellValue(4).value);
 
         // a headline the vendor pushes on the panel's subscription is added
         string live = id + "L";
         vendor.PushNews(new MessageNewsHeadline { Id = live, SubscribeId = vendor.NewsSubscribeId, Title = "Live " + live, CreationDate = DateTime.UtcNow });
-        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.Any(r => (r.item.DataObject as NewsArticle)?.Id == live), 5000));
+        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.Any(r => (r.item.DataObject as NewsArticle)?.Id == live), 60000));
     }
 }

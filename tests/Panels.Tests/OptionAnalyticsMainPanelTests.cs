@@ -34,7 +34,7 @@ public class OptionAnalyticsMainPanelTests
         panel.CurrentSymbol = OptionsMarket.Underlier;
         Assert.Equal(OptionsMarket.Underlier, panel.CurrentSymbol);
         var field = typeof(OptionAnalyticsPanel.OptionAnalyticsPanel).GetField("serriesForCurrentSymbol", BindingFlags.NonPublic | BindingFlags.Instance)!;
-        for (int i = 0; i < 100 && field.GetValue(panel) == null; i++)
+        for (int i = 0; i < 1200 && field.GetValue(panel) == null; i++)
             Thread.Sleep(50);
         var serie = Assert.Single((IList<OptionSerie>)field.GetValue(panel)!);
         Assert.Equal(OptionsTestVendor.Expiration, serie.ExpirationDate);

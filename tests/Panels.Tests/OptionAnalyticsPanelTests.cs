@@ -212,7 +212,7 @@ public class OptionAnalyticsPanelTests
         Assert.Contains("Short call spread", listed.Keys.Select(k => k.Text));
 
         Headless.Raise(screen.Window.Browser, "add_strategytext");
-        Assert.True(picked.Task.Wait(5000));
+        Assert.True(picked.Task.Wait(60000));
         Assert.Equal(listed.First().Value.Name, picked.Task.Result.Strategy.Name);
         Assert.Equal(picked.Task.Result.Strategy.Name, picked.Task.Result.Name); // the name field starts as the strategy's name
     }

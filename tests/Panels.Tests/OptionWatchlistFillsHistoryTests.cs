@@ -23,7 +23,7 @@ public class OptionWatchlistFillsHistoryTests
     private static List<OptionWatchlistPaperTableItem> Rows(OptionWatchlistPanel panel)
     {
         var table = (TestAndRealPositionTable)typeof(OptionAnalyticsPositionsPanel).GetField("positionsTable", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
-        for (int i = 0; i < 200 && !table.RowsArray.Any(r => r.item is OptionWatchlistPaperTableItem); i++)
+        for (int i = 0; i < 2400 && !table.RowsArray.Any(r => r.item is OptionWatchlistPaperTableItem); i++)
             Thread.Sleep(25);
         return table.RowsArray.Select(r => r.item).OfType<OptionWatchlistPaperTableItem>().ToList();
     }

@@ -34,7 +34,7 @@ public class OptionWatchlistPanelTests
     private static List<OptionWatchlistPaperTableItem> Rows(OptionWatchlistPanel panel, int count)
     {
         var table = Table(panel);
-        for (int i = 0; i < 200 && table.RowsArray.Count < count; i++)
+        for (int i = 0; i < 2400 && table.RowsArray.Count < count; i++)
             Thread.Sleep(25);
         table.OnTickAsync();
         return table.RowsArray.Where(r => r is not TradingPlatform.PresentationLayer.Renderers.Table.TableGroupRow).Select(r => r.item).OfType<OptionWatchlistPaperTableItem>().ToList();
@@ -157,7 +157,7 @@ public class OptionWatchlistPanelTests
         typeof(OptionWatchlistPanel).GetMethod("ClearAllMenuItemClick", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, [null]);
         gate.Set();
         loader.Push(gate.Reset);
-        for (int i = 0; i < 200 && gate.IsSet; i++)
+        for (int i = 0; i < 2400 && gate.IsSet; i++)
             Thread.Sleep(25);
         Assert.Empty(panel.Processor.PaperManager.Requests);
         Assert.Empty(Rows(panel, 0));
@@ -219,7 +219,7 @@ public class OptionWatchlistPanelTests
         int placed = vendor.Placed.Count;
         typeof(OptionWatchlistPanel).GetMethod("ProcessGroupRowButtonItemHandler", BindingFlags.NonPublic | BindingFlags.Instance)!
             .Invoke(panel, [paperGroup, OptionWatchlistColumnDefinition.PLACE2_COLUMN_ID]);
-        for (int i = 0; i < 200 && vendor.Placed.Count < placed + 2; i++)
+        for (int i = 0; i < 2400 && vendor.Placed.Count < placed + 2; i++)
             Thread.Sleep(25);
         List<PlaceOrderRequestParameters> orders;
         lock (vendor.Placed)

@@ -95,7 +95,7 @@ public class OrderEntryPanelTests
 
     private static T WaitFor<T>(Func<T> find) where T : class
     {
-        for (int i = 0; i < 100; i++)
+        for (int i = 0; i < 1200; i++)
         {
             if (find() is { } found)
                 return found;

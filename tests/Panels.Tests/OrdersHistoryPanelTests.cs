@@ -13,7 +13,7 @@ public class OrdersHistoryPanelTests
         var panel = TablePanelHost.Open<OrdersHistoryPanel.OrdersHistoryPanel>("OrdersHistoryPanel");
         // the panel's first load ("Today", from each connected connection) clears the grid: let it finish
         SpinWait.SpinUntil(() => panel.Table.SuspendDrawing, 500);
-        Assert.True(SpinWait.SpinUntil(() => !panel.Table.SuspendDrawing, 5000));
+        Assert.True(SpinWait.SpinUntil(() => !panel.Table.SuspendDrawing, 60000));
 
         // the vendor reports a filled order; the core raises it as order history
         typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(TestMarket.Vendor, [

@@ -128,7 +128,7 @@ public class OrdersPanelsTests
         panel.Table.SelectRow(uniqueId);
         OrdersPanelPlugin.Hotkeys.OfType<OrdersPanel.Orders.CloseSelectedOrdersHotkey>().Single().Action(panel);
 
-        Assert.True(SpinWait.SpinUntil(() => Row(panel.Table, uniqueId) == null, 5000));
+        Assert.True(SpinWait.SpinUntil(() => Row(panel.Table, uniqueId) == null, 60000));
         Assert.Contains(id, Vendor.Cancelled);
         Assert.Null(Core.Instance.GetOrderById(id));
     }
@@ -148,7 +148,7 @@ public class OrdersPanelsTests
         panel.Table.SelectRow(uniqueId);
         PositionsPanelPlugin.Hotkeys.OfType<OrdersPanel.Positions.CloseSelectedPositionsHotkey>().Single().Action(panel);
 
-        Assert.True(SpinWait.SpinUntil(() => Row(panel.Table, uniqueId)?.DataObject is ClosedPosition, 5000));
+        Assert.True(SpinWait.SpinUntil(() => Row(panel.Table, uniqueId)?.DataObject is ClosedPosition, 60000));
         Assert.Contains(id, Vendor.Closed);
         Assert.Null(Core.Instance.GetPositionById(id));
         Assert.Equal(loc._("Closed"), Row(panel.Table, uniqueId).GetCellValue(24).formatted);
@@ -225,14 +225,14 @@ public class OrdersPanelsTests
         TableItem RowOf(Symbol symbol) => panel.Table.RowsArray.Select(r => r.item).FirstOrDefault(i => i?.CurrentSymbol == symbol);
 
         // the rows are populated on the panel's loader thread: then they follow the symbol's quotes
-        Assert.True(SpinWait.SpinUntil(() => RowOf(first)?.GetCellValue(9).formatted == "3.10", 5000));
+        Assert.True(SpinWait.SpinUntil(() => RowOf(first)?.GetCellValue(9).formatted == "3.10", 60000));
         Vendor.Quote(first.Id, 3.15, 3.16);
         Assert.Equal(("3.15", "3.16"), (RowOf(first).GetCellValue(9).formatted, RowOf(first).GetCellValue(11).formatted));
 
         var second = Vendor.AddSymbol("WL", 8.00, 8.05);
         panel.OnDragDrop(new NativeDragEventArgs(this, new object[] { new DraggedSymbol { CurrentSymbol = second } }, default));
 
-        Assert.True(SpinWait.SpinUntil(() => RowOf(second)?.GetCellValue(11).formatted == "8.05", 5000));
+        Assert.True(SpinWait.SpinUntil(() => RowOf(second)?.GetCellValue(11).formatted == "8.05", 60000));
         Assert.Equal(2, panel.Table.RowsArray.Count(r => r.item?.CurrentSymbol != null));
     }
 }

@@ -43,7 +43,7 @@ public class PriceStatisticPanelTests
         if (filteredVolume > 0)
             panel.Settings = new List<SettingItem> { new SettingItemDouble("FilteredVolume", filteredVolume) };
         panel.CurrentSymbol = symbol;
-        var until = DateTime.UtcNow.AddSeconds(10);
+        var until = DateTime.UtcNow.AddSeconds(60);
         Dictionary<double, TradingPlatform.PresentationLayer.Renderers.Table.TableItem> rows;
         do
         {

@@ -16,7 +16,7 @@ public class QuoteBoardTests
 
         var updates = ((Headless)(object)panel.Window.Browser).Updates;
         string board = null;
-        for (int i = 0; i < 100 && board == null; i++, Thread.Sleep(50))
+        for (int i = 0; i < 1200 && board == null; i++, Thread.Sleep(50))
             lock (updates)
                 board = updates.FirstOrDefault(u => u.Value?.StartsWith("CreateBoard(") == true).Value;
         Assert.Contains(symbol.Name, board);

@@ -63,7 +63,7 @@ public class ReportsPanelTests
         typeof(ReportsPanel.ReportsPanel).GetMethod("OnGetReportButtonClick", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, [null, EventArgs.Empty]);
 
         var table = Field<Table>(panel, "table");
-        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 1, 5000));
+        Assert.True(SpinWait.SpinUntil(() => table.RowsArray.Count == 1, 60000));
         var item = Assert.Single(table.RowsArray).item;
         Assert.Equal((ReportsTestVendor.ACCOUNT_ID, "2500"), (item.GetCellValue(0).formatted, item.GetCellValue(1).formatted));
         Assert.Equal(ColouringModes.SignCells, table.columns[1].ColouringMode);

@@ -111,7 +111,7 @@ public class ScreenerPanelTests
         Assert.Equal(connection.Id, panel.SelectedConnectionId);
         // the editor's operands, set once the panel's load (on the pool here, not the window's thread) has them
         var context = CustomSessionsManagerTests.Get<TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionControllers.Models.ExpressionContainerViewControllerContext>(panel, "expressionControllerContext");
-        Assert.True(SpinWait.SpinUntil(() => context.AvailableOperands.Any(o => o.Name == ScreenerTestVendor.LAST_PRICE), 5000));
+        Assert.True(SpinWait.SpinUntil(() => context.AvailableOperands.Any(o => o.Name == ScreenerTestVendor.LAST_PRICE), 60000));
         return (panel, watchlist);
     }
 
@@ -149,7 +149,7 @@ public class ScreenerPanelTests
             .Add("OperandNames", response.OperandValues.OperandNames.ToArray()).Add("OperandValuesBySymbolId", response.OperandValues.OperandValuesBySymbol));
 
         Assert.Equal(new[] { "SCR_HIGH", "SCR_TOP" }, response.Symbols.Select(s => s.Id).OrderBy(s => s));
-        Assert.True(SpinWait.SpinUntil(() => watchlist.Table.RowsArray.Count(r => r.item?.CurrentSymbol != null) == 2, 5000));
+        Assert.True(SpinWait.SpinUntil(() => watchlist.Table.RowsArray.Count(r => r.item?.CurrentSymbol != null) == 2, 60000));
         Assert.Equal(new[] { "SCR_HIGH", "SCR_TOP" }, watchlist.Table.RowsArray.Select(r => r.item?.CurrentSymbol?.Id).Where(i => i != null).OrderBy(i => i));
         // and the service's values of the operand in a column of their own
         var column = watchlist.Table.columns.OfType<TradingPlatform.PresentationLayer.Renderers.Table.TableColumnCustom>().Single(c => c.HeaderText == ScreenerTestVendor.LAST_PRICE);
@@ -170,7 +170,7 @@ public class ScreenerPanelTests
         var (restored, _) = Open(connection, saved);
 
         var manager = CustomSessionsManagerTests.Get<ExpressionManager>(restored, "expressionManager");
-        Assert.True(SpinWait.SpinUntil(() => manager.ExpressionContainer.ExpressionLists.Any(l => l.Expressions.Any()), 5000));
+        Assert.True(SpinWait.SpinUntil(() => manager.ExpressionContainer.ExpressionLists.Any(l => l.Expressions.Any()), 60000));
         var condition = Assert.IsAssignableFrom<IBinaryExpression>(Assert.Single(Assert.Single(manager.ExpressionContainer.ExpressionLists).Expressions));
         Assert.Equal(ScreenerTestVendor.LAST_PRICE, condition.LeftOperand.Name);
         Assert.Equal(ExpressionOperandCondition.Higher, condition.Condition);

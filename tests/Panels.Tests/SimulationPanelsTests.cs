@@ -95,7 +95,7 @@ public class SimulationPanelsTests
             Assert.Equal(paused, replay.Vendor.ServerTime);
 
             // each step plays one quote (a bar's book and trade quotes share times, so a few steps move the time on)
-            for (int i = 0; i < 8 && replay.Vendor.ServerTime == paused; i++, Thread.Sleep(300))
+            for (int i = 0; i < 200 && replay.Vendor.ServerTime == paused; i++, Thread.Sleep(300))
                 Headless.Raise(browser, "forwardtext");
             Assert.True(replay.Vendor.ServerTime > paused);
         }

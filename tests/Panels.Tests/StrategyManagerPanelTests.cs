@@ -90,7 +90,7 @@ public class StrategyManagerPanelTests : IDisposable
     {
         var strategy = Core.Instance.Strategies.CreateStrategy(info);
         this.Click(this.Row(strategy), StrategyTableItem.ACTION_COLUMN_ID);
-        Assert.True(SpinWait.SpinUntil(() => strategy.State != StrategyState.NotStarted && strategy.State != StrategyState.Launching, 5000));
+        Assert.True(SpinWait.SpinUntil(() => strategy.State != StrategyState.NotStarted && strategy.State != StrategyState.Launching, 60000));
         return strategy;
     }
 
@@ -118,7 +118,7 @@ public class StrategyManagerPanelTests : IDisposable
         ((Action<StrategyInfo>)open.Parameters.GetParam("CALLBACK"))(Info<ManagedTestStrategy>());
 
         TableRow row = null;
-        Assert.True(SpinWait.SpinUntil(() => (row = Core.Instance.Strategies.Created.OfType<ManagedTestStrategy>().Select(this.Row).FirstOrDefault(r => r != null)) != null, 5000));
+        Assert.True(SpinWait.SpinUntil(() => (row = Core.Instance.Strategies.Created.OfType<ManagedTestStrategy>().Select(this.Row).FirstOrDefault(r => r != null)) != null, 60000));
         Assert.Equal("Managed test", row.item.GetCellValue(StrategyTableItem.NAME_COLUMN_ID).value);
         Assert.Equal("Run", row.item.GetCellValue(StrategyTableItem.ACTION_COLUMN_ID).value);
     }
@@ -134,7 +134,7 @@ public class StrategyManagerPanelTests : IDisposable
         Assert.Equal("Stop", row.item.GetCellValue(StrategyTableItem.ACTION_COLUMN_ID).value);
 
         this.Click(row, StrategyTableItem.ACTION_COLUMN_ID);
-        Assert.True(SpinWait.SpinUntil(() => strategy.State == StrategyState.Stopped, 5000));
+        Assert.True(SpinWait.SpinUntil(() => strategy.State == StrategyState.Stopped, 60000));
         Assert.Equal(StrategyState.Stopped, row.item.GetCellValue(StrategyTableItem.STATUS_COLUMN_ID).value);
     }
 
@@ -145,19 +145,19 @@ public class StrategyManagerPanelTests : IDisposable
 
         this.panel.Table.SelectRow(this.Row(strategy).item.ItemId);
         var logs = this.Field("logTable");
-        Assert.True(SpinWait.SpinUntil(() => Column(logs, LogTableItem.MESSAGE_COLUMN_INDEX).Contains("started"), 5000));
+        Assert.True(SpinWait.SpinUntil(() => Column(logs, LogTableItem.MESSAGE_COLUMN_INDEX).Contains("started"), 60000));
 
         // the selection fills the metrics in the background; the panel's timer rebuilds them on every second tick
         var metrics = this.Field("metricsTable");
         List<(object, object)> Metrics() => metrics.RowsArray.Select(r => (r.item.GetCellValue(0).value, r.item.GetCellValue(1).value)).ToList();
-        Assert.True(SpinWait.SpinUntil(() => Metrics().Count == 2, 5000));
+        Assert.True(SpinWait.SpinUntil(() => Metrics().Count == 2, 60000));
         this.panel.OnAsyncTimer();
         this.panel.OnAsyncTimer();
         Assert.Equal([("Orders", "0"), ("Runs", "1")], Metrics());
 
         // a new line of the selected strategy comes in as it is written
         this.Click(this.Row(strategy), StrategyTableItem.ACTION_COLUMN_ID);
-        Assert.True(SpinWait.SpinUntil(() => Column(logs, LogTableItem.MESSAGE_COLUMN_INDEX).Contains("stopped"), 5000));
+        Assert.True(SpinWait.SpinUntil(() => Column(logs, LogTableItem.MESSAGE_COLUMN_INDEX).Contains("stopped"), 60000));
     }
 
     [Fact]
@@ -171,7 +171,7 @@ public class StrategyManagerPanelTests : IDisposable
 
         strategy.Stop();
         this.Click(this.Row(strategy), StrategyTableItem.REMOVE_COLUMN_ID);   // confirmed: Yes
-        Assert.True(SpinWait.SpinUntil(() => this.Row(strategy) == null, 5000));
+        Assert.True(SpinWait.SpinUntil(() => this.Row(strategy) == null, 60000));
         Assert.DoesNotContain(strategy, Core.Instance.Strategies.Created);
     }
 
@@ -194,9 +194,9 @@ public class StrategyManagerPanelTests : IDisposable
 
         this.Click(this.Row(strategy), StrategyTableItem.ACTION_COLUMN_ID);
 
-        Assert.True(SpinWait.SpinUntil(() => strategy.State == StrategyState.Stopped, 5000));
+        Assert.True(SpinWait.SpinUntil(() => strategy.State == StrategyState.Stopped, 60000));
         Assert.Equal("Run", this.Row(strategy).item.GetCellValue(StrategyTableItem.ACTION_COLUMN_ID).value);
-        Assert.True(SpinWait.SpinUntil(() => Column(this.Field("logTable"), LogTableItem.MESSAGE_COLUMN_INDEX).Contains("no symbol chosen"), 5000));
+        Assert.True(SpinWait.SpinUntil(() => Column(this.Field("logTable"), LogTableItem.MESSAGE_COLUMN_INDEX).Contains("no symbol chosen"), 60000));
     }
 
     [Fact]

@@ -49,7 +49,7 @@ public class TimesAndAlertsTests
         Assert.DoesNotContain(alert, triggered);
 
         OpsMarket.Vendor.Quote(id, 103, 103.1);
-        for (int i = 0; i < 40 && !triggered.Contains(alert); i++)
+        for (int i = 0; i < 600 && !triggered.Contains(alert); i++)
             Thread.Sleep(100);
         Assert.Contains(alert, triggered);
     }

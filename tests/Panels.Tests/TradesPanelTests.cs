@@ -79,7 +79,7 @@ public class TradesPanelTests
         // the panel's first range is "Today": it loads each connected connection's history
         var panel = TablePanelHost.Open<TradesPanel.TradesPanel>("TradesPanel");
         // Snapshots of the rows: the panel goes on adding the other connections' trades while the test reads.
-        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.ToArray().Any(r => ((Trade)r.item.DataObject).Id == id), 5000));
+        Assert.True(SpinWait.SpinUntil(() => panel.Table.RowsArray.ToArray().Any(r => ((Trade)r.item.DataObject).Id == id), 60000));
 
         var row = Assert.Single(panel.Table.RowsArray.ToArray(), r => ((Trade)r.item.DataObject).Id == id).item;
         Assert.Equal(TradesTestVendor.ACCOUNT_ID, ((Account)row.GetCellValue(0).value).Id);

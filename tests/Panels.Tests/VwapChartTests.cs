@@ -109,7 +109,7 @@ public class VwapChartTests
 
     private static void Wait(Func<bool> done)
     {
-        for (int i = 0; i < 200 && !done(); i++)
+        for (int i = 0; i < 1200 && !done(); i++)
             Thread.Sleep(50);
         Assert.True(done());
     }

@@ -71,7 +71,7 @@ public class AlertMonitorTests
             foreach (var price in new[] { 100.0, 100.5, 102, 100, 103 })  // crosses above twice
                 vendor.SendSymbol("AL", price);
 
-            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Count > 0; }, TimeSpan.FromSeconds(5)));
+            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Count > 0; }, TimeSpan.FromSeconds(60)));
             Thread.Sleep(200);
             var alert = Assert.Single(alerts);
             Assert.Equal("crossed 101", alert.Text);

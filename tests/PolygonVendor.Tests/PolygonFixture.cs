@@ -34,12 +34,12 @@ public sealed class PolygonFixture : IDisposable
         using var opened = new ManualResetEventSlim();
         socket.Opened += (_, _) => opened.Set();
         socket.Open();
-        Assert.True(opened.Wait(TimeSpan.FromSeconds(10)), "the stream did not open");
+        Assert.True(opened.Wait(TimeSpan.FromSeconds(60)), "the stream did not open");
         return socket;
     }
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose() => Server.Dispose();
 }

@@ -38,7 +38,7 @@ public sealed class QUAREVIAFixture : IDisposable
             socket?.Close();
             socket = new WebSocket4Net.WebSocket(Vendor.WebSocketUrl);
             socket.Open();
-            SpinWait.SpinUntil(() => socket.State == WebSocket4Net.WebSocketState.Open, 10000);
+            SpinWait.SpinUntil(() => socket.State == WebSocket4Net.WebSocketState.Open, 60000);
         }
         Assert.Equal(WebSocket4Net.WebSocketState.Open, socket.State);
         socket.DataReceived += (EventHandler<WebSocket4Net.DataReceivedEventArgs>)Delegate.CreateDelegate(

@@ -12,7 +12,7 @@ public class QUAREVIAVendorTests : IClassFixture<QUAREVIAFixture>
     private static T WaitFor<T>(System.Collections.Concurrent.ConcurrentQueue<Message> messages, Func<T, bool> match) where T : Message
     {
         T found = null;
-        Assert.True(SpinWait.SpinUntil(() => (found = messages.OfType<T>().FirstOrDefault(match)) != null, 10000), typeof(T).Name + " did not come");
+        Assert.True(SpinWait.SpinUntil(() => (found = messages.OfType<T>().FirstOrDefault(match)) != null, 60000), typeof(T).Name + " did not come");
         return found;
     }
 

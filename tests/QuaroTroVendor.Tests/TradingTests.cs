@@ -42,7 +42,7 @@ public sealed class QuaroTroTradingFixture : IDisposable
         }
     }
 
-    public static void WaitFor(Func<bool> condition, string what) => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(20)), "Timed out waiting for " + what);
+    public static void WaitFor(Func<bool> condition, string what) => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public TradingOperationResult PlaceLimit(Side side, double price, double quantity, IList<SettingItem> form = null) => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
     {

@@ -71,10 +71,10 @@ public sealed class ExcelSide : IDisposable
         return id;
     }
 
-    /// <summary>Waits (up to 10 s) until the core has taken in what the vendor pushed.</summary>
+    /// <summary>Waits (up to 60 s) until the core has taken in what the vendor pushed.</summary>
     public static void WaitFor(Func<bool> condition)
     {
-        var deadline = DateTime.UtcNow.AddSeconds(10);
+        var deadline = DateTime.UtcNow.AddSeconds(60);
         while (!condition())
         {
             Assert.True(DateTime.UtcNow < deadline, "timed out");

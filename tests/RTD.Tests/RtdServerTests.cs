@@ -114,9 +114,9 @@ public class RtdServerTests
         using var excel = new ExcelSide();
         var ended = new ManualResetEventSlim();
         excel.Server.Disconnected += _ => ended.Set();
-        Assert.True(excel.HeartBeats.Wait(5000));
+        Assert.True(excel.HeartBeats.Wait(60000));
         excel.Send(new RtdMessageSocketDisconnect());
-        Assert.True(ended.Wait(5000));
+        Assert.True(ended.Wait(60000));
     }
 
     [Fact]

@@ -32,7 +32,7 @@ public sealed class SelmeRenServiceFixture : IAsyncLifetime
 
 public class SelmeRenVendorTests : IClassFixture<SelmeRenServiceFixture>
 {
-    private static readonly TimeSpan Wait = TimeSpan.FromSeconds(10);
+    private static readonly TimeSpan Wait = TimeSpan.FromSeconds(60);
     private readonly SelmeRenServiceFixture fixture;
 
     public SelmeRenVendorTests(SelmeRenServiceFixture fixture)

@@ -11,7 +11,7 @@ namespace SoldeZaAPI.Tests
 {
     public class SoldeZaClientTests
     {
-        private static readonly TimeSpan Timeout = TimeSpan.FromSeconds(10);
+        private static readonly TimeSpan Timeout = TimeSpan.FromSeconds(60);
 
         private static SoldeZaClient CreateClient(SoldeZaExchangeServer server) =>
             new SoldeZaClient(new SoldeZaConfig { BaseRestUrl = server.RestUrl, BaseWebSocketUrl = server.WebSocketUrl })

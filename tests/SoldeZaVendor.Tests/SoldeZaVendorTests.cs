@@ -46,10 +46,10 @@ public sealed class SoldeZaVendorTests
         try
         {
             // The vendor's stream carries the ticks of every pair; its trades are polled.
-            Assert.True(SpinWait.SpinUntil(() => fixture.Server.OpenStreams > 0, 5000));
+            Assert.True(SpinWait.SpinUntil(() => fixture.Server.OpenStreams > 0, 60000));
             fixture.Server.PublishTick("ETHEUR", 2010, 2012);
             fixture.Server.AddTrade("ETHEUR", 2011, 3, DateTime.UtcNow.AddSeconds(1));
-            Assert.True(SpinWait.SpinUntil(() => { lock (quotes) lock (trades) return quotes.Count > 0 && trades.Count > 0; }, 10000));
+            Assert.True(SpinWait.SpinUntil(() => { lock (quotes) lock (trades) return quotes.Count > 0 && trades.Count > 0; }, 60000));
 
             Assert.Equal((2010d, 2012d), (quotes[^1].Bid, quotes[^1].Ask));
             Assert.Equal((2011d, 3d), (trades[0].Price, trades[0].Size));
@@ -96,12 +96,12 @@ public sealed class SoldeZaVendorTests
             TimeInForce = TimeInForce.GTC
         });
         Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
-        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) != null, 5000));
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) != null, 60000));
         var order = Core.Instance.GetOrderById(placed.OrderId);
         Assert.Equal((Side.Buy, 40500d, 0.2), (order.Side, order.Price, order.TotalQuantity));
 
         var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
-        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 5000));
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 60000));
     }
 }

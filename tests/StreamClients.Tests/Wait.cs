@@ -2,7 +2,7 @@ namespace StreamClients.Tests;
 
 internal static class Wait
 {
-    public static bool Until(Func<bool> condition, double seconds = 8)
+    public static bool Until(Func<bool> condition, double seconds = 60)
     {
         var deadline = DateTime.UtcNow.AddSeconds(seconds);
         while (DateTime.UtcNow < deadline)

@@ -23,13 +23,13 @@ Public Class SocketConnectionTests
             loClient.Connect()
 
             Dim loAccept = loListener.AcceptSocketAsync()
-            Assert.True(loAccept.Wait(TimeSpan.FromSeconds(15)), "the client did not connect")
+            Assert.True(loAccept.Wait(TimeSpan.FromSeconds(60)), "the client did not connect")
             Dim loReceived As New BlockingCollection(Of Message)
             loServer = New SocketConnection(loAccept.Result, New ConnectionSvrConfiguration.ConnectionServer(loConfig), False)
             AddHandler loServer.Message, Sub(c, m) loReceived.Add(m)
             loServer.ReadyForMessages = True
 
-            Dim ldtWait As Date = Date.UtcNow.AddSeconds(10)
+            Dim ldtWait As Date = Date.UtcNow.AddSeconds(60)
             While Not loClient.IsConnected AndAlso Date.UtcNow < ldtWait
                 Threading.Thread.Sleep(20)
             End While

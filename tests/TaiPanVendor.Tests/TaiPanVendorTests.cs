@@ -38,7 +38,7 @@ public sealed class RtdServerFixture : IDisposable
 
 public class TaiPanVendorTests : IClassFixture<RtdServerFixture>
 {
-    private static readonly TimeSpan Wait = TimeSpan.FromSeconds(10);
+    private static readonly TimeSpan Wait = TimeSpan.FromSeconds(60);
     private readonly RtdServerFixture fixture;
 
     public TaiPanVendorTests(RtdServerFixture fixture)

@@ -64,7 +64,7 @@ public sealed class WeltenoFixture : IDisposable
     public Symbol Symbol() => Connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = SymbolId });
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(20)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose()
     {

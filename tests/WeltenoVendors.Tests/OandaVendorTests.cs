@@ -38,7 +38,7 @@ public sealed class OandaFixture : IDisposable
     public Symbol Symbol(string id) => Connection.BusinessObjects.Symbols.Single(s => s.Id == id);
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose()
     {

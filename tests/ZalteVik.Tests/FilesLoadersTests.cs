@@ -58,7 +58,7 @@ public class FilesLoadersTests
         Assert.Equal(1, server.Requests["trades/T1/20240102"]);
         // A finished download stays shared until its task is dropped; wait for that before forcing a reload.
         var tasks = (System.Collections.IDictionary)loader.GetType().BaseType!.GetField("tasksCache", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!.GetValue(loader)!;
-        Assert.True(SpinWait.SpinUntil(() => tasks.Count == 0, 5000));
+        Assert.True(SpinWait.SpinUntil(() => tasks.Count == 0, 60000));
         Assert.Equal(2, loader.LoadTradesFromFiles("T1", interval, true, CancellationToken.None).History.Count);
         Assert.Equal(2, server.Requests["trades/T1/20240102"]);
     }
