@@ -116,6 +116,7 @@ public class ScalperTests
     public void Dom_model_takes_its_vwap_from_the_symbols_vwap_history()
     {
         var symbol = VwapTestVendor.Symbol("VWL1");
+        Headless.InstallApplication();
         var model = new DOMDataModelBase(new NoTradeObjects()) { Symbol = symbol, Height = 400 };
         var group = model.Settings.OfType<SettingItemGroup>().Single(g => ((IList<SettingItem>)g.Value).Any(i => i.Name == "{Strings.ScalperShowVWAP}"));
         var show = ((IList<SettingItem>)group.Value).Single(i => i.Name == "{Strings.ScalperShowVWAP}");
