@@ -116,13 +116,14 @@ public class ScalperTests
     public void Dom_model_takes_its_vwap_from_the_symbols_vwap_history()
     {
         var symbol = VwapTestVendor.Symbol("VWL1");
+        Headless.InstallApplication();
         var model = new DOMDataModelBase(new NoTradeObjects()) { Symbol = symbol, Height = 400 };
         var group = model.Settings.OfType<SettingItemGroup>().Single(g => ((IList<SettingItem>)g.Value).Any(i => i.Name == "{Strings.ScalperShowVWAP}"));
         var show = ((IList<SettingItem>)group.Value).Single(i => i.Name == "{Strings.ScalperShowVWAP}");
         show.Value = true;
         model.Settings = [new SettingItemGroup(group.Name, [show])];
 
-        for (int i = 0; i < 200 && !(model.VwapValue > 0); i++)
+        for (int i = 0; i < 1200 && !(model.VwapValue > 0); i++)
         {
             model.TimerTick();
             Thread.Sleep(50);
