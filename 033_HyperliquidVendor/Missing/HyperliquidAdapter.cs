@@ -9,6 +9,7 @@ using System.Net.Http;
 using System.Reflection;
 using System.Text;
 using System.Threading;
+using HyperliquidVendor.Accounts.Responses;
 using HyperliquidVendor.Internal;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -177,39 +178,48 @@ internal class HyperliquidAdapter
         return true;
     }
 
+    /// <summary>
+    /// Spot tokens and pairs, read by the part's spot-symbol reply converter (tokens, pairs and their market data).
+    /// </summary>
     private bool LoadSpot(CancellationToken ct, out string error)
     {
-        if (PostInfo(new { type = "spotMetaAndAssetCtxs" }, ct, out error) is not JArray reply || reply.Count != 2)
+        HyperliquitSpotSymbolsResponse reply = null;
+        try
+        {
+            reply = PostInfo(new { type = "spotMetaAndAssetCtxs" }, ct, out error)?.ToObject<HyperliquitSpotSymbolsResponse>();
+        }
+        catch (JsonException ex)
+        {
+            error = ex.Message;
+        }
+        if (reply == null)
         {
             error ??= "Unexpected spot reply";
             return false;
         }
 
-        var tokens = reply[0]["tokens"] as JArray ?? new JArray();
-        var byIndex = tokens.ToDictionary(t => (int)t["index"], t => t);
-        foreach (var token in tokens)
-            SymbolProvider.AddAsset(new HyperliquidAssetInfo { AssetId = (string)token["name"], Name = (string)token["name"] });
+        var byIndex = reply.Tokens.ToDictionary(t => t.Index);
+        foreach (var token in reply.Tokens)
+            SymbolProvider.AddAsset(new HyperliquidAssetInfo { AssetId = token.Name, Name = token.Name });
 
-        var contexts = reply[1] as JArray ?? new JArray();
-        foreach (var pair in reply[0]["universe"] as JArray ?? new JArray())
+        foreach (var pair in reply.Pairs)
         {
-            var pairTokens = pair["tokens"]?.ToObject<int[]>() ?? Array.Empty<int>();
+            var pairTokens = pair.Tokens ?? Array.Empty<int>();
             if (pairTokens.Length != 2 || !byIndex.TryGetValue(pairTokens[0], out var product) || !byIndex.TryGetValue(pairTokens[1], out var quote))
                 continue;
-            int index = (int)pair["index"];
-            var context = index < contexts.Count ? contexts[index] : null;
+            var context = pair.Index < reply.MarketData.Length ? reply.MarketData[pair.Index] : null;
             var symbol = new HyperliquidSymbolInfo
             {
-                Id = (string)pair["name"],
-                Name = (string)pair["name"],
-                Index = 10000 + index,
+                Id = pair.Name,
+                Name = pair.Name,
+                Index = 10000 + pair.Index,
                 SymbolType = HyperliquidSymbolType.Spot,
-                ProductAsset = (string)product["name"],
-                QuottingAsset = (string)quote["name"],
-                SzDecimals = (int?)product["szDecimals"] ?? 0,
-                TerminalName = $"{product["name"]}/{quote["name"]}"
+                ProductAsset = product.Name,
+                QuottingAsset = quote.Name,
+                SzDecimals = product.Decimals,
+                TerminalName = $"{product.Name}/{quote.Name}"
             };
-            symbol.TickSize = TickSize(NumberParser.ParseOrDefault((string)context?["midPx"] ?? (string)context?["markPx"], 0d), symbol.MaxDecimals - symbol.SzDecimals);
+            symbol.TickSize = TickSize(NumberParser.ParseOrDefault(context?.MidPx ?? context?.MarkPx, 0d), symbol.MaxDecimals - symbol.SzDecimals);
             SymbolProvider.Add(symbol);
         }
         return true;

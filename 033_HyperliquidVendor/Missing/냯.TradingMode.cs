@@ -64,7 +64,7 @@ namespace 냯
 					{
 						var order = orders.GetOrAdd(update.OrderInfo.Id, _ => new HyperliquidOpenOrder(update));
 						order.Update(update);
-						if (order.Status != "open")
+						if (order.Status != HyperliquidVendor.Reserved.OrderStatuses.Open)
 							orders.TryRemove(order.Oid, out _);
 						OrderUpdated?.Invoke(order);
 					}
@@ -100,8 +100,9 @@ namespace 냯
 
 		/// <summary>
 		/// One limit order: asset index, side, price and size as exchange decimal strings, reduce-only flag and time in force.
+		/// The answer is read by the part's place-order reply converter: the order id, or the exchange's error.
 		/// </summary>
-		public JToken PlaceOrder(int asset, bool isBuy, double price, double size, string tif, bool reduceOnly, out string error)
+		public HyperliquitOrderUpdatesStatusResponse PlaceOrder(int asset, bool isBuy, double price, double size, string tif, bool reduceOnly, out string error)
 		{
 			var order = new Dictionary<string, object>
 			{
@@ -118,7 +119,7 @@ namespace 냯
 				{ "orders", new[] { order } },
 				{ "grouping", "na" }
 			};
-			return SendAction(action, out error);
+			return SendAction(action, out error)?.ToObject<HyperliquitOrderUpdatesStatusResponse>();
 		}
 
 		public JToken CancelOrder(int asset, long orderId, out string error)
@@ -128,12 +129,12 @@ namespace 냯
 				{ "type", "cancel" },
 				{ "cancels", new[] { new Dictionary<string, object> { { "a", asset }, { "o", orderId } } } }
 			};
-			return SendAction(action, out error);
+			return SendAction(action, out error)?["response"]?["data"];
 		}
 
 		/// <summary>
 		/// Signs the action with the wallet's key and posts it; the nonce is the time in milliseconds, kept increasing.
-		/// An answer whose status is not "ok" is an error with the exchange's text.
+		/// An answer whose status is not "ok" is an error with the exchange's text; otherwise the whole answer is returned.
 		/// </summary>
 		private JToken SendAction(Dictionary<string, object> action, out string error)
 		{
@@ -152,7 +153,7 @@ namespace 냯
 				error = reply["response"]?.ToString() ?? text;
 				return null;
 			}
-			return reply["response"]?["data"];
+			return reply;
 		}
 	}
 
@@ -167,7 +168,7 @@ namespace 냯
 		public 냯너(냯냭 client) : base(client)
 		{
 			this.client = client;
-			client.OrderUpdated += order => PushMessage(order.Status == "open" ? ToMessage(order) : new MessageCloseOrder { OrderId = order.Oid.ToString() });
+			client.OrderUpdated += order => PushMessage(order.Status == HyperliquidVendor.Reserved.OrderStatuses.Open ? ToMessage(order) : new MessageCloseOrder { OrderId = order.Oid.ToString() });
 			client.Filled += fill => PushMessage(ToTrade(fill));
 		}
 
@@ -287,17 +288,13 @@ namespace 냯
 
 			var tif = parameters.TimeInForce == TimeInForce.IOC ? "Ioc" : "Gtc";
 			parameters.AdditionalParameters.TryGetValue(HyperliquidVendor.API.WS.HyperliquidOrderExtensions.ReduceOnlyLabel, out bool reduceOnly);
-			var data = client.PlaceOrder(symbol.Index, parameters.Side == Side.Buy, parameters.Price, parameters.Quantity, tif, reduceOnly, out var error);
-			var status = data?["statuses"]?.FirstOrDefault();
-			if (status == null)
-				return TradingOperationResult.CreateError(parameters.RequestId, error ?? "No order status in the answer");
-			var oid = status["resting"]?["oid"] ?? status["filled"]?["oid"];
-			if (oid == null)
-				return TradingOperationResult.CreateError(parameters.RequestId, (string)status["error"] ?? status.ToString());
+			var reply = client.PlaceOrder(symbol.Index, parameters.Side == Side.Buy, parameters.Price, parameters.Quantity, tif, reduceOnly, out var error);
+			if (reply == null || !reply.IsSuccess)
+				return TradingOperationResult.CreateError(parameters.RequestId, reply?.Message ?? error ?? "No order status in the answer");
 
-			foreach (var order in client.GetOpenOrders(CancellationToken.None, out _).Where(o => o.Oid == (long)oid))
+			foreach (var order in client.GetOpenOrders(CancellationToken.None, out _).Where(o => o.Oid.ToString() == reply.Message))
 				PushMessage(ToMessage(order));
-			return TradingOperationResult.CreateSuccess(parameters.RequestId, oid.ToString());
+			return TradingOperationResult.CreateSuccess(parameters.RequestId, reply.Message);
 		}
 
 		public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)

@@ -5,6 +5,10 @@ using Newtonsoft.Json;
 using HyperliquidVendor.API;
 using Newtonsoft.Json.Linq;
 using HyperliquidVendor.API.REST.Responses;
+using HyperliquidPlaceOrderResponse = HyperliquidVendor.Accounts.Responses.HyperliquitOrderUpdatesStatusResponse;
+using HyperliquidSpotSymbolsResponse = HyperliquidVendor.Accounts.Responses.HyperliquitSpotSymbolsResponse;
+using HyperliquidSpotToken = HyperliquidVendor.Accounts.Responses.S_Token;
+using HyperliquidSpotPairs = HyperliquidVendor.Accounts.Responses.S_Pair;
 
 namespace HyperliquidVendor
 {

@@ -1,13 +1,15 @@
 // Stands in for: the Hyperliquid DEX API (POST /info, POST /exchange and the WebSocket at /ws), for the 033 vendor's
 // tests; built on stubs/ExchangeServers' LocalServer (127.0.0.1, free port).
-// /info answers metaAndAssetCtxs and spotMetaAndAssetCtxs (the coins and pairs added to it), candleSnapshot (the
+// /info answers metaAndAssetCtxs and spotMetaAndAssetCtxs (the coins and pairs added to it; the spot reply's token and
+// pair lists under the markers of the part's hidden keys, "{냠}" and "{냱}"), candleSnapshot (the
 // candles added, by coin, interval and time range), clearinghouseState (the wallet's account value and positions),
 // spotClearinghouseState (its spot balances), frontendOpenOrders (the orders resting here) and the wallet's fills of a
 // time range, asked for under the part's hidden request type (the marker "{낒낢}" with user, startTime and endTime).
 // /exchange takes signed actions ("order" with limit orders, "cancel"): the signer is recovered from the EIP-712 Agent
 // signature over the Keccak hash of the MessagePack-packed action, the nonce and a zero vault byte, and must be the
-// wallet; orders rest here until cancelled or filled (Fill). The stream answers ping and subscribe/unsubscribe (trades,
-// l2Book per coin; orderUpdates, userFills per user: the latter first sends the fills so far as a snapshot), pushes what
+// wallet; orders rest here until cancelled or filled (Fill). The order reply's response, data, statuses, resting, oid
+// and error are the part's hidden keys, so markers ("{낓}", "{냇}", "{냐}", "{냝}", "{냜}", "{냻}").
+// The stream answers ping and subscribe/unsubscribe (trades, l2Book per coin; orderUpdates, userFills per user: the latter first sends the fills so far as a snapshot), pushes what
 // the tests publish to the subscribed sessions, and the wallet's order status changes and new fills.
 using System.Globalization;
 using System.Text;
@@ -148,8 +150,8 @@ public class HyperliquidTestServer : LocalServer
                 return Json(new JsonArray(
                     new JsonObject
                     {
-                        ["tokens"] = new JsonArray(tokens.Select(t => (JsonNode)new JsonObject { ["name"] = t.Name, ["index"] = t.Index, ["szDecimals"] = t.SzDecimals, ["weiDecimals"] = 8 }).ToArray()),
-                        ["universe"] = new JsonArray(pairs.Select((p, i) => (JsonNode)new JsonObject { ["name"] = p.Name, ["tokens"] = new JsonArray(p.Base, p.Quote), ["index"] = i }).ToArray())
+                        ["{냠}"] = new JsonArray(tokens.Select(t => (JsonNode)new JsonObject { ["name"] = t.Name, ["index"] = t.Index, ["szDecimals"] = t.SzDecimals, ["weiDecimals"] = 8 }).ToArray()),
+                        ["{냱}"] = new JsonArray(pairs.Select((p, i) => (JsonNode)new JsonObject { ["name"] = p.Name, ["tokens"] = new JsonArray(p.Base, p.Quote), ["index"] = i }).ToArray())
                     },
                     new JsonArray(pairs.Select(p => (JsonNode)new JsonObject { ["midPx"] = N(p.Mid), ["markPx"] = N(p.Mid) }).ToArray())));
             case "candleSnapshot":
@@ -217,13 +219,13 @@ public class HyperliquidTestServer : LocalServer
                     var coin = asset >= 10000 ? (asset - 10000 < pairs.Count ? pairs[asset - 10000].Name : null) : (asset < perps.Count ? perps[asset].Name : null);
                     if (coin == null)
                     {
-                        statuses.Add(new JsonObject { ["error"] = "Invalid asset." });
+                        statuses.Add(new JsonObject { ["{냻}"] = "Invalid asset." });
                         continue;
                     }
                     var tif = (string)order["t"]?["limit"]?["tif"];
                     if (tif == "Ioc")
                     {
-                        statuses.Add(new JsonObject { ["error"] = "Order could not immediately match against any resting orders." });
+                        statuses.Add(new JsonObject { ["{냻}"] = "Order could not immediately match against any resting orders." });
                         continue;
                     }
                     var oid = nextOrderId++;
@@ -232,10 +234,10 @@ public class HyperliquidTestServer : LocalServer
                         ["coin"] = coin, ["side"] = (bool)order["b"] ? "B" : "A", ["limitPx"] = (string)order["p"], ["sz"] = (string)order["s"], ["origSz"] = (string)order["s"],
                         ["oid"] = oid, ["timestamp"] = nonce, ["orderType"] = "Limit", ["tif"] = tif, ["reduceOnly"] = (bool)order["r"], ["isTrigger"] = false, ["triggerPx"] = "0.0"
                     };
-                    statuses.Add(new JsonObject { ["resting"] = new JsonObject { ["oid"] = oid } });
+                    statuses.Add(new JsonObject { ["{냝}"] = new JsonObject { ["{냜}"] = oid } });
                     PushOrder(orders[oid], "open", nonce);
                 }
-                return Ok("order", statuses);
+                return Json(new JsonObject { ["status"] = "ok", ["{낓}"] = new JsonObject { ["{낻}"] = "order", ["{냇}"] = new JsonObject { ["{냐}"] = statuses } } });
             case "cancel":
                 foreach (var cancel in action["cancels"]?.AsArray() ?? new JsonArray())
                 {

@@ -131,6 +131,27 @@ public sealed class HyperliquidVendorTests
         }
     }
 
+    [Fact]
+    public void TradingMode_OrderTheExchangeRejects_IsRefusedWithTheStatusError()
+    {
+        // Error path of the part's place-order reply converter: the first status holds the exchange's error, no order id.
+        var connection = ConnectTrading();
+        try
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("BTC"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+                OrderTypeId = OrderType.Limit, Price = 80000, Quantity = 0.01, TimeInForce = TimeInForce.IOC
+            });
+            Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
+            Assert.Contains("could not immediately match", placed.Message);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     private Connection ConnectTrading(HyperliquidTestServer server = null)
     {
         server ??= fixture.Server;

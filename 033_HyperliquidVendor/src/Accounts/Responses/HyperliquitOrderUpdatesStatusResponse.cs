@@ -6,7 +6,7 @@ using Newtonsoft.Json;
 /// <summary>
 /// Built only by its converter; the private setters keep it read-only after construction.
 /// </summary>
-[JsonConverter(typeof(HyperliquidOrderUpdatesStatusConverter))]
+[JsonConverter(typeof(HyperliquidPlaceOrderResponseConverter))]
 internal class HyperliquitOrderUpdatesStatusResponse
 {
     #region Properties

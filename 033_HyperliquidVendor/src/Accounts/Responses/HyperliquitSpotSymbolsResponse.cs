@@ -6,7 +6,7 @@ using Newtonsoft.Json;
 /// <summary>
 /// Filled by a custom converter, so these properties carry no JsonProperty names.
 /// </summary>
-[JsonConverter(typeof(Converters.HyperliquidSpotSymbolsConverter))]
+[JsonConverter(typeof(HyperliquidSpotSymbolsResponseConverter))]
 internal class HyperliquitSpotSymbolsResponse
 {
     #region Properties
