@@ -43,14 +43,16 @@ namespace PoloniexVendor
     }
 
     /// <summary>
-    /// What a subscription of a pair delivers: Quote (best bid/ask of the book), Ticker (day bar,
-    /// pushed again after a reconnect), Level2 (the book) and Trades (last trades).
+    /// What a subscription of a pair delivers, as flags of the part's PushApiCache: Level1 (Quote: best bid/ask of the
+    /// book), Level2 (the book), Trades (last trades) and Ticker (day bar, pushed again after a reconnect).
     /// </summary>
-    internal enum PoloniexSubscribeType
+    [System.Flags]
+    internal enum PoloniexSubscriptionChannel
     {
-        Quote,
-        Ticker,
-        Level2,
-        Trades,
+        Level1 = 1,
+        Level2 = 2,
+        Trades = 4,
+        Ticker = 8,
+        Quote = Level1,
     }
 }

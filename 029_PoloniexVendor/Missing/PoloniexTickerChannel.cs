@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using PoloniexVendor.PoloniexAPI.Models;
 using PoloniexVendor.PoloniexAPI.Utilities;
@@ -17,6 +18,11 @@ namespace PoloniexVendor.PoloniexAPI.Classes
         private readonly PoloniexTicker ticker;
         private readonly HashSet<PoloniexSubscribeType> types = new();
         private PoloniexQuoteLevelII book;
+
+        /// <summary>
+        /// Reads the book snapshot with the part's OrderBookSnapshotConverter (the pair, its asks and bids).
+        /// </summary>
+        private static readonly OrderBookSnapshotConverter SnapshotConverter = new();
 
         public PoloniexTickerChannel(PoloniexTicker ticker) => this.ticker = ticker;
 
@@ -73,14 +79,8 @@ namespace PoloniexVendor.PoloniexAPI.Classes
             {
                 case "i":
                 {
-                    var data = (JObject)update[1];
-                    var snapshot = new PoloniexQuoteLevelII
-                    {
-                        Symbol = symbol,
-                        DateTime = now,
-                        Asks = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][0]),
-                        Bids = PoloniexOrderBookConverter.Read((JObject)data["orderBook"][1]),
-                    };
+                    var snapshot = (PushApiOrderBookSnapshot)SnapshotConverter.ReadJson(update[1].CreateReader(), typeof(PushApiOrderBookSnapshot), null, JsonSerializer.CreateDefault());
+                    snapshot.DateTime = now;
                     PoloniexQuoteLevelII copy;
                     lock (this)
                     {

@@ -2,3 +2,4 @@
 global using PoloniexOrder = 낷.Order;
 global using PoloniexPosition = 낷.MarginPosition;
 global using PoloniexQuoteLevelII = PoloniexVendor.PoloniexAPI.PoloniexOrderBookUpdate;
+global using PoloniexSubscribeType = PoloniexVendor.PoloniexSubscriptionChannel;

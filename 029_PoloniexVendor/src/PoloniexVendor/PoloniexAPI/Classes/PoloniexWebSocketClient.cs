@@ -143,7 +143,7 @@ namespace PoloniexVendor.PoloniexAPI.Classes
             // A true result means the cache accepted a new entry. The socket command is sent only
             // when no channel exists yet for this ticker Id, so each symbol is subscribed on the
             // socket at most once.
-            if (SubscriptionCache.AddSubscription(ticker, subscriptionType))
+            if (SubscriptionCache.AppendReference(ticker, subscriptionType))
             {
                 channel = new PoloniexTickerChannel(ticker);
                 channel.AddSubscriptionType(subscriptionType);
@@ -170,7 +170,7 @@ namespace PoloniexVendor.PoloniexAPI.Classes
             PoloniexTickerChannel channel;
             // A true result means the cache dropped the entry. The channel handlers are detached
             // and the unsubscribe command is sent even when no channel was found.
-            if (SubscriptionCache.RemoveSubscription(ticker, subscriptionType))
+            if (SubscriptionCache.StripReference(ticker, subscriptionType))
             {
                 if (channels.TryRemove(ticker.Id, out channel))
                 {

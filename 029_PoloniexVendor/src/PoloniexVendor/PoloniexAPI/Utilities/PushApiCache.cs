@@ -27,13 +27,13 @@ namespace PoloniexVendor.PoloniexAPI.Utilities
             // Maps each symbol to the flags of all its subscribed channels.
             _subscribedSymbolsRefence = new Dictionary<string, PoloniexSubscriptionChannel>();
 
-            // One ticker list per channel; any other channel value throws KeyNotFoundException
-            // below.
+            // One ticker list per channel.
             _cacheTickerByType = new Dictionary<PoloniexSubscriptionChannel, List<PoloniexTicker>>()
             {
                 { PoloniexSubscriptionChannel.Level1, new List<PoloniexTicker>() },
                 { PoloniexSubscriptionChannel.Level2, new List<PoloniexTicker>() },
-                { PoloniexSubscriptionChannel.Trades, new List<PoloniexTicker>() }
+                { PoloniexSubscriptionChannel.Trades, new List<PoloniexTicker>() },
+                { PoloniexSubscriptionChannel.Ticker, new List<PoloniexTicker>() }
             };
         }
 
