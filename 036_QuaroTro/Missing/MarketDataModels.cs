@@ -23,8 +23,18 @@ namespace QuaroTro.API
         [JsonPropertyName("ask")] public double AskPrice { get; set; }
         [JsonPropertyName("ask_size")] public double AskSize { get; set; }
         [JsonPropertyName("timestamp")] public long Timestamp;
-        public DateTime Time => DateTimeOffset.FromUnixTimeMilliseconds(Timestamp / 1000).UtcDateTime;
+        /// <summary>The timestamp (microseconds) as a time; QuavaBexSymbolSubscription sets it from the market info's time.</summary>
+        public DateTime Time
+        {
+            get => DateTimeOffset.FromUnixTimeMilliseconds(Timestamp / 1000).UtcDateTime;
+            set => Timestamp = new DateTimeOffset(DateTime.SpecifyKind(value, DateTimeKind.Utc)).ToUnixTimeMilliseconds() * 1000;
+        }
     }
+
+    /// <summary>
+    /// The kinds of a market's subscription that QuavaBexSymbolSubscription keeps; no line of the part names a member.
+    /// </summary>
+    internal enum QuavaBexSubscriptionType { }
 
     internal delegate void QuavaBexTradeHandler(QuavaBexMarket market, QuavaBexTrade trade);
     internal delegate void QuavaBexQuoteHandler(QuavaBexMarket market, QuavaBexQuote quote);

@@ -1,4 +1,3 @@
-using ExchangeConnectors;
 using StreamConnectionManager.Abstractions;
 using StreamConnectionManager.Models;
 using System;

@@ -1,4 +1,4 @@
-namespace QuaroTro.Connection { using TradingPlatform.BusinessLayer; using System; using QuaroTro.API; using System.Collections.Generic; using System.Linq;
+namespace QuaroTro.Connection { using TradingPlatform.BusinessLayer; using System; using global::QuaroTro.API; using System.Collections.Generic; using System.Linq;
     /// <summary>
     /// Per-market subscription state: main subscriptions come from the user, inner ones from
     /// internal use, and the last quote and statistics are cached to detect changes.
