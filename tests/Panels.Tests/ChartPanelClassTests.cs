@@ -213,4 +213,21 @@ public class ChartPanelClassTests
             ChartPanel.AdditionalScreens.TimeFrameScreen.GeneralSettings = before;
         }
     });
+    // A custom hotkey that applies a drawing tool (made by 007's CustomHotkeysContainer for a tool): pressed on an open
+    // chart panel, it starts drawing its tool on the panel's chart. (Saving it is not tested: the hotkeys' XML element names are
+    // hidden strings, markers that are no valid XML names.)
+    [Fact]
+    public void A_drawing_tool_custom_hotkey_starts_its_tool_on_the_chart() => Branded(() =>
+    {
+        var panel = OpenChart<ChartPanel.ChartPanel>("ChartPanel", ChartPanelTestVendor.Symbol("CHK1"));
+        var chart = CustomSessionsManagerTests.Get<Chart>(panel, "chart");
+        Loaded(chart, s => s.HistoricalDataCount > 0);
+
+        var hotkey = TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom.CustomHotkeysContainer.CreateDrawingToolHotkey(
+            TradingPlatform.BusinessLayer.Chart.DrawingType.Rectangle, null, NativeKey.R, NativeModifierKeys.Alt);
+
+        Assert.True(TradingPlatform.PresentationLayer.Plugins.Hotkeys.HotkeysExtensions.TryExecuteHotkey(new[] { hotkey }, panel,
+            new NativeKeyEventArgs(NativeKey.R, NativeModifierKeys.Alt)));
+        Assert.Equal(TradingPlatform.BusinessLayer.Chart.DrawingType.Rectangle, chart.NewToolStrategy.CurrentTool?.Type);
+    });
 }

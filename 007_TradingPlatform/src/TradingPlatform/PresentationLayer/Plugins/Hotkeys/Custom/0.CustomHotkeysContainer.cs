@@ -184,7 +184,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom
         }
 #if AREA_CHART
         public static ApplyDrawingToolCustomHotkey CreateDrawingToolHotkey(
-            Chart.DrawingType toolType,
+            BusinessLayer.Chart.DrawingType toolType,
             IList<TradingPlatform.BusinessLayer.SettingItem> settings,
             NativeKey nativeKey = 0, NativeModifierKeys nativeModifier = 0,
             string name = null, string id = null)
