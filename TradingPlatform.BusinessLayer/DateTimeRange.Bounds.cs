@@ -30,6 +30,9 @@ public enum DateTimeRangeType
     NextCalendarInterval = Current,
     // the account performance panel's names: a period back from now ("Last 7 Days", "Last Month") (h/accountperf)
     Actual = Backward,
+    // the DOM sessions' ranges (007 Plugins/Shared/DomSessions): a period back from now; the calendar period holding now
+    Continuous = Backward,
+    Broken = Current,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

@@ -13,4 +13,7 @@ public static partial class SettingItemExtensions
             return (T)(object)holder.Password;
         return ConvertValue<T>(value, out var result) ? result : default;
     }
+
+    /// <summary>The same by path over any sequence of settings (a relation's parent items).</summary>
+    public static T GetValue<T>(this IEnumerable<SettingItem> items, string[] path) => items.ToList().GetValue<T>(path);
 }

@@ -11,7 +11,7 @@ namespace SymbolNoteTools {
     /// Centres the symbol on the first screen point plus 6 and lifts it by its height: width 20 at
     /// x 100 gives X 96.
     /// </summary>
-    internal override PointF 냬() {
+    internal override PointF GetSymbolLocation() {
       return new PointF {
         X = screenPoints[0][0] - SymbolSize.Width / 2.0f + 6,
         Y = screenPoints[0][1] - SymbolSize.Height,
