@@ -6,4 +6,7 @@ namespace TradingPlatform.BusinessLayer;
 public class OAuthResult
 {
     public string AccessToken { get; set; }
+
+    /// <summary>Whether the connection signs in with the tokens saved from an earlier sign-in (007's OAuth row edits it).</summary>
+    public bool UseSavedTokens { get; set; }
 }

@@ -9,6 +9,9 @@ public class SettingItemOAuth : SettingItemObject
     /// <summary>The sign-in client's options, as the vendor gave them.</summary>
     public object Options { get; }
 
+    /// <summary>The OAuth row of the connection settings edits it (007's SettingItemOAuthViewController).</summary>
+    public override SettingItemType Type => SettingItemType.OAuthButton;
+
     public SettingItemOAuth()
     { }
 

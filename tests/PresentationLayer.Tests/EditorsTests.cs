@@ -149,4 +149,40 @@ public class EditorsTests
         Assert.Equal(alert, edited);
         Assert.Equal(60, alert.TimeInSeconds);
     }
+    // h/edit20: a connection's OAuth setting (035's miriNex makes one) gets the OAuth row, whose check box keeps the
+    // sign-in's saved tokens in use; it was an unknown kind before.
+    [Fact]
+    public void OAuthRowOfConnectionSettingsKeepsTheSavedTokensInUse()
+    {
+        TestApplication.Install();
+        var result = new OAuthResult();
+        var page = new FakeHtml();
+        var editor = SettingItemViewController.CreateController(page, new SettingItemOAuth("auth", result, null));
+        editor.Populate();
+        int changes = 0;
+        editor.ValueChanged += _ => changes++;
+
+        page.Handlers.Single(h => h.Key.Event == "change").Value("", true);
+
+        Assert.True(result.UseSavedTokens);
+        Assert.Equal(1, changes);
+    }
+
+    // h/edit20: an iconed action (the expression builders' remove/settings buttons) gets src/_'s icon button, which shows
+    // its icon and runs the action when clicked (the plain action editor had it before).
+    [Fact]
+    public void IconedActionEditorShowsItsIconAndRunsItsAction()
+    {
+        TestApplication.Install();
+        int runs = 0;
+        var page = new FakeHtml();
+        var editor = SettingItemViewController.CreateController(page,
+            new SettingItemIconedAction("send", _ => { runs++; return null; }) { IconType = SettingItemIconedActionType.Send });
+        editor.Populate();
+
+        Assert.Equal("ActionBoardViewController", editor.GetType().Name);
+        Assert.Contains(page.Updates, u => u.Action == HtmlAction.SetClass && u.Value == "nasdaq");
+        page.Handlers.Single(h => h.Key.Event == "click").Value("", null);
+        Assert.Equal(1, runs);
+    }
 }

@@ -179,7 +179,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     case SettingItemType.LocalBoolean:
                         result = new SettingItemBooleanLocalizedViewController(bindedObject, settingItem, parentId);
                         break;
-#if AREA_EDITORS_OUT // this editor is not in the repository (or its area is not in the build yet)
+#if AREA_EDITORS_OUT || AREA_EDITORS // this editor is not in the repository (or its area is not in the build yet)
                     case SettingItemType.OAuthButton:
                         result = new SettingItemOAuthViewController(bindedObject, settingItem, parentId);
                         break;
@@ -245,6 +245,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     case SettingItemType.Custom:
                         // An action button (SettingItemAction, of the Custom kind) gets the action editor of
                         // SettingViewControllers, which nothing else creates (h/cond).
+                        // An iconed action (an expression's remove/settings buttons) gets src/_'s icon button (h/edit20).
+                        if (customFactory == null && settingItem is SettingItemIconedAction)
+                        {
+                            result = new 냤.ActionBoardViewController(bindedObject, settingItem, parentId);
+                            break;
+                        }
                         if (customFactory == null && settingItem is SettingItemAction)
                         {
                             result = new global::SettingViewControllers.ActionSettingItemViewController(bindedObject, settingItem, parentId);
