@@ -18,4 +18,7 @@ public interface IStream
     void SendData(byte[] data);
 
     void Disconnect();
+
+    /// <summary>Disconnects, giving a reason (037's VS link passes none).</summary>
+    void Disconnect(object reason) => this.Disconnect();
 }

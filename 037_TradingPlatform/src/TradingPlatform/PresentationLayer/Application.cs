@@ -465,7 +465,7 @@ namespace TradingPlatform.PresentationLayer
 
             InitializeHotkeys();
 
-            this.vsConnectionManager.Initialize();
+            this.vsConnectionManager.Init();
 
             // The device id from the instance manager is set as the encryptor's overlay hash
             // before settings load, so settings are handled with that value in place.

@@ -24,6 +24,8 @@ namespace TradingPlatform.PresentationLayer.Tests.Hooks
 	using VisualStudioExtension.TransportProtocol;
 
 	using ServerStream = AlvoTo.Modules.ServerStream.ServerStream;
+	// the host's Application (its active workspace), not the plugins' one the Plugins using would give
+	using Application = TradingPlatform.PresentationLayer.Application;
 
 	/// <summary>
 	/// Allows to connect to the VS Extensions VSTools.
