@@ -179,6 +179,10 @@ namespace HuobiGlobalFullVendor
             ? connected.SelectMany(c => c.GetOrdersHistory(parameters) ?? new List<MessageOrderHistory>()).ToList()
             : new List<MessageOrderHistory>();
 
+        /// <summary>The order entry's calculator of a symbol: its connector's.</summary>
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) =>
+            (Owner(symbol?.Id) as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+
         public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) =>
             Owner(parameters.SymbolId)?.ModifyOrder(parameters) ?? TradingOperationResult.CreateError(0, loc._("Symbol not found"));
 

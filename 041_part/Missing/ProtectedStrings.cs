@@ -24,6 +24,8 @@ namespace a
     internal static class az
     {
         internal static string 냉() => "{냉}";
+        // the order form's quantity setting the spot balance calculator (낰.낰냰) names its dimension on
+        internal static string 낒냶() => "{낒냶}";
 
         // the margin-mode client's (isolated) routes: accounts, positions, open orders, place, cancel
         internal static string 낭낟() => "{낭낟}";

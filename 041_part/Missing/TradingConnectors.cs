@@ -256,6 +256,9 @@ namespace HuobiGlobalFullVendor
             return result.OrderBy(t => t.DateTime).ToList();
         }
 
+        /// <summary>Every spot symbol and account gets the part's spot balance calculator (as its spot vendor hands it).</summary>
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 낰.낰냰();
+
         /// <summary>An open order of the exchange ("buy-limit", "submitted"...) as the core's order.</summary>
         private MessageOpenOrder CreateOrder(JToken item)
         {

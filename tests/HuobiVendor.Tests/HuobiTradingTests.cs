@@ -212,3 +212,38 @@ public sealed partial class HuobiVendorTests
         }
     }
 }
+
+public sealed partial class HuobiVendorTests
+{
+    // Job: the spot order entry's balance calculator (the part's 낰냰, the listed order type's factory: the vendor): a
+    // buy spends the quote balance; 50 % of 1000 USDT at 100 buys 5 BTC, a total of 500 USDT.
+    [Fact]
+    public void SpotBalanceCalculator_BuysTheBalanceShareOfTheQuoteCurrency()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        fixture.Server.SetBalance("usdt", 1000);
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol("btcusdt");
+            var account = Assert.IsAssignableFrom<CryptoAccount>(connection.BusinessObjects.Accounts.Single(a => a.Id != "{냉}"));
+            Assert.True(WaitFor(() => account.TryGetAssetBalances("USDT", out var usdt) && usdt.AvailableBalance == 1000));
+            var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit);
+            using var calculator = limit.BalanceCalculatorFactory.Invoke(symbol, account);
+            Assert.Equal("낰냰", calculator?.GetType().Name);
+
+            var form = new SettingItem[] { new SettingItemDouble("Quantity"), new SettingItemDouble("Total"), new SettingItemDouble("Balance percent") };
+            var order = new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = limit.Id, Price = 100, Quantity = 0.1 };
+            calculator.Populate(form, order);
+            form.GetItemByName("Balance percent").Value = 50d;
+            calculator.OnOrderSettingChanged("Balance percent", order);
+            Assert.Equal((5d, 500d), ((double)form.GetItemByName("Quantity").Value, (double)form.GetItemByName("Total").Value));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+}

@@ -479,6 +479,10 @@ namespace HuobiGlobalFullVendor
       {
          return _vendor?.ClosePosition(parameters);
       }
+      protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
+      {
+         return (_vendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
+      }
 
       #endregion
 
