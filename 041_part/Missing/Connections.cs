@@ -53,7 +53,7 @@ namespace HuobiGlobalFullVendor
         /// The derivative markets' private routes. A market whose routes the part's derivative REST clients name (through
         /// their hidden accessors) takes those; the futures market, whose routes no part client names, and the
         /// coin-margined swaps' accounts and positions (which their client doesn't name) keep the market's route
-        /// prefix and the route's name.
+        /// prefix and the route's name (the futures' histories too).
         /// </summary>
         public virtual string PrivatePathPrefix => null;
         public virtual string AccountInfoPath => PrivatePathPrefix + "account_info";
@@ -61,7 +61,7 @@ namespace HuobiGlobalFullVendor
         public virtual string OpenOrdersPath => PrivatePathPrefix + "openorders";
         public virtual string PlaceOrderPath => PrivatePathPrefix + "order";
         public virtual string CancelOrderPath => PrivatePathPrefix + "cancel";
-        /// <summary>The order-history and fills routes, where a part client names them (the futures market's none: null).</summary>
+        /// <summary>The order-history and fills routes: the swaps' as their part clients name them, the futures' by the prefix.</summary>
         public virtual string HistoryOrdersPath => null;
         public virtual string FillsPath => null;
 
@@ -159,6 +159,8 @@ namespace HuobiGlobalFullVendor
         public override string PrivatePathPrefix => "api/v1/contract_";
         /// <summary>Futures orders are cancelled and listed by the coin ("BTC").</summary>
         public override string OrderKeyParameter => "symbol";
+        public override string HistoryOrdersPath => PrivatePathPrefix + "hisorders";
+        public override string FillsPath => PrivatePathPrefix + "matchresults";
     }
 
     internal class HuobiApisConnection : HuobiConnectionBase

@@ -256,30 +256,52 @@ namespace HuobiGlobalFullVendor
             return result.OrderBy(t => t.DateTime).ToList();
         }
 
+        /// <summary>The account's orders of the range that are done (filled or cancelled), per symbol asked (all spot pairs when none).</summary>
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters)
+        {
+            var result = new List<MessageOrderHistory>();
+            foreach (var symbolId in parameters.SymbolIds?.Where(OwnsSymbol) ?? instruments.Keys)
+            {
+                var query = new HuobiGlobalParametersCollection()
+                    .AddParam("symbol", symbolId)
+                    .AddParam("states", "filled,partial-canceled,canceled")
+                    .AddParam("start-time", new DateTimeOffset(parameters.From).ToUnixTimeMilliseconds().ToString())
+                    .AddParam("end-time", new DateTimeOffset(parameters.To).ToUnixTimeMilliseconds().ToString());
+                foreach (var item in trading.SendSigned(HttpMethod.Get, "v1/order/orders", query, null, parameters.CancellationToken)["data"] ?? new JArray())
+                {
+                    var order = CreateOrder(new MessageOrderHistory((string)item["symbol"]), item);
+                    order.Status = item["state"].ToObject<HuobiSpotOrderState>() == HuobiSpotOrderState.Filled ? OrderStatus.Filled : OrderStatus.Cancelled;
+                    result.Add(order);
+                }
+            }
+
+            return result;
+        }
+
         /// <summary>Every spot symbol and account gets the part's spot balance calculator (as its spot vendor hands it).</summary>
         protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 낰.낰냰();
 
         /// <summary>An open order of the exchange ("buy-limit", "submitted"...) as the core's order.</summary>
-        private MessageOpenOrder CreateOrder(JToken item)
+        private MessageOpenOrder CreateOrder(JToken item) => CreateOrder(new MessageOpenOrder((string)item["symbol"]), item);
+
+        private static T CreateOrder<T>(T order, JToken item) where T : MessageOpenOrder
         {
             var type = item["type"].ToObject<HuobiSpotOrderType>();
             var state = item["state"].ToObject<HuobiSpotOrderState>();
             var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
             var filled = double.Parse((string)item["filled-amount"] ?? "0", CultureInfo.InvariantCulture);
-            return new MessageOpenOrder((string)item["symbol"])
-            {
-                OrderId = (string)item["id"],
-                AccountId = (string)item["account-id"],
-                OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
-                Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell,
-                Price = isLimit ? double.Parse((string)item["price"], CultureInfo.InvariantCulture) : double.NaN,
-                TotalQuantity = double.Parse((string)item["amount"], CultureInfo.InvariantCulture),
-                FilledQuantity = filled,
-                Status = state == HuobiSpotOrderState.PartialFilled ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
-                OriginalStatus = (string)item["state"],
-                TimeInForce = TimeInForce.GTC,
-                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime
-            };
+            order.OrderId = (string)item["id"];
+            order.AccountId = (string)item["account-id"];
+            order.OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market;
+            order.Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell;
+            order.Price = isLimit ? double.Parse((string)item["price"], CultureInfo.InvariantCulture) : double.NaN;
+            order.TotalQuantity = double.Parse((string)item["amount"], CultureInfo.InvariantCulture);
+            order.FilledQuantity = filled;
+            order.Status = state == HuobiSpotOrderState.PartialFilled ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
+            order.OriginalStatus = (string)item["state"];
+            order.TimeInForce = TimeInForce.GTC;
+            order.LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime;
+            return order;
         }
     }
 

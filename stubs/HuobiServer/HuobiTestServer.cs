@@ -5,7 +5,7 @@
 // from/to range (seconds) or, without one, the newest "size". Answers carry "status":"ok" and "data", or
 // "status":"error" with "err-code"/"err-msg". Private spot REST (/v1/account/accounts, .../{id}/balance,
 // /v1/order/orders/place, /v1/order/orders/{id}/submitcancel, /v1/order/openOrders,
-// /v1/order/matchresults) needs AccessKeyId,
+// /v1/order/matchresults, the orders search /v1/order/orders) needs AccessKeyId,
 // SignatureMethod, SignatureVersion, Timestamp and Signature: the Base64 HMAC-SHA256 with the account's secret of
 // method, host, path and the sorted query joined by SignatureSeparator. Orders are kept and worked: a limit order
 // reserves its funds until cancelled, a market order fills at the last trade price (a match result). WebSockets /ws, /linear-swap-ws,
@@ -306,6 +306,16 @@ public sealed partial class HuobiTestServer : LocalServer
             var to = long.Parse(query.GetValueOrDefault("end-time") ?? long.MaxValue.ToString());
             return Ok(new JsonArray(fills.Where(f => (string)f["symbol"] == query.GetValueOrDefault("symbol") && (long)f["created-at"] >= from && (long)f["created-at"] <= to)
                 .Select(f => (JsonNode)f.DeepClone()).ToArray()));
+        }
+        if (path == "/v1/order/orders" && request.Method == "GET")
+        {
+            // The symbol's orders in the given states (all when none), created within start-time..end-time.
+            var query = request.QueryParameters;
+            var from = long.Parse(query.GetValueOrDefault("start-time") ?? "0");
+            var to = long.Parse(query.GetValueOrDefault("end-time") ?? long.MaxValue.ToString());
+            var states = query.GetValueOrDefault("states")?.Split(',');
+            return Ok(new JsonArray(orders.Values.Where(o => (string)o["symbol"] == query.GetValueOrDefault("symbol") && (long)o["created-at"] >= from
+                && (long)o["created-at"] <= to && (states == null || states.Contains((string)o["state"]))).Select(o => (JsonNode)o.DeepClone()).ToArray()));
         }
         if (path == "/v1/order/orders/place" && request.Method == "POST")
             return Place(JsonNode.Parse(request.Body) as JsonObject);

@@ -6,8 +6,8 @@ namespace HuobiVendor.Tests;
 
 /// <summary>
 /// The part's HuobiGlobalVendor behind its integrity guard (its static constructor ends the program on this unsigned
-/// build): the composite its advanced-mode Connect builds for the spot market, from the same builders, as a vendor
-/// the core's connections create.
+/// build): the composite its advanced-mode Connect builds for the spot market and the coin-margined futures, with the
+/// trades and orders histories on, from the same builders, as a vendor the core's connections create.
 /// </summary>
 internal sealed class BehindGuardHuobiVendor : HuobiTradingConnectors
 {
@@ -15,8 +15,9 @@ internal sealed class BehindGuardHuobiVendor : HuobiTradingConnectors
 
     public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
 
-    public BehindGuardHuobiVendor() : base(new ConnectionOptions(),
-        new HuobiSpotTradingConnector(new HuobiTradingApiConnection(Settings.SpotURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret)), "VALUE"))
+    public BehindGuardHuobiVendor() : base(new ConnectionOptions { LoadUserTradesHistory = true, LoadUserOrdersHistory = true },
+        new HuobiSpotTradingConnector(new HuobiTradingApiConnection(Settings.SpotURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret)), "VALUE"),
+        new HuobiFuturesTradingConnector(new HuobiTradingApifConnection(Settings.FuturesURI("HuobiGlobalVendor", "", HuobiFixture.ApiKey, HuobiFixture.Secret))))
     {
     }
 

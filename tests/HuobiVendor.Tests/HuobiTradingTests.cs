@@ -247,3 +247,39 @@ public sealed partial class HuobiVendorTests
         }
     }
 }
+
+public sealed partial class HuobiVendorTests
+{
+    // Job: the coin-margined futures' orders and trades histories (their routes were never set) and the spot orders
+    // history (the spot connector had none), as the core's connection loads them.
+    [Fact]
+    public void FuturesHistories_AndSpotOrdersHistory_ReachTheCore()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        fixture.Server.SetMargin("futures", "BTC", 10);
+        fixture.Server.SetBalance("usdt", 1000);
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        try
+        {
+            fixture.Server.AddTrade("BTC240628", DateTime.UtcNow, 100, 1);
+            var future = connection.Vendor.PlaceOrder(Order("BTC240628", Side.Buy, OrderType.Market, 2));
+            var spot = connection.Vendor.PlaceOrder(Order("btcusdt", Side.Buy, OrderType.Limit, 1, 50));
+            Assert.Equal(TradingOperationResultStatus.Success, connection.Vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = spot.OrderId, CancellationToken = CancellationToken.None }).Status);
+
+            var orders = connection.GetOrdersHistory(LastMinutes()).ToDictionary(o => o.Id);
+            Assert.Equal(("BTC240628", OrderStatus.Filled, 2d), (orders[future.OrderId].Symbol.Id, orders[future.OrderId].Status, orders[future.OrderId].TotalQuantity));
+            Assert.Equal(("btcusdt", OrderStatus.Cancelled, 50d), (orders[spot.OrderId].Symbol.Id, orders[spot.OrderId].Status, orders[spot.OrderId].Price));
+            var trade = connection.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddMinutes(-1), To = DateTime.UtcNow.AddMinutes(1) })
+                .Single(t => t.OrderId == future.OrderId);
+            Assert.Equal(("BTC240628", Side.Buy, 100d, 2d), (trade.Symbol.Id, trade.Side, trade.Price, trade.Quantity));
+        }
+        finally
+        {
+            foreach (var position in connection.Vendor.GetPositions(CancellationToken.None))
+                connection.Vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None });
+            connection.Disconnect();
+        }
+    }
+}
