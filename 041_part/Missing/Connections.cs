@@ -115,7 +115,7 @@ namespace HuobiGlobalFullVendor
 
             using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
             if (method == HttpMethod.Post)
-                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
+                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body, new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore }), Encoding.UTF8, "application/json");
             using var response = http.SendAsync(request, token).GetAwaiter().GetResult();
             return Read(response, token);
         }

@@ -5,12 +5,16 @@
 // all of them belong to the one derivatives account the composite lists (as the part's AggregateVendor does). The
 // routes are the market's signed private REST API (all POST with a JSON body), named by the connection: where the
 // part's derivative REST clients name a route or the contract code and order id fields through their hidden accessors
-// (a.az), these call the same accessors. The part's DerivativePosition, OrderIdResponse (the place answer) and
-// PlaceOrderResponse (the cancel answer: "errors" and "successes") read them.
+// (a.az), these call the same accessors. The part's models write and read them: PlaceOrderRequest (the place body),
+// AccountInfo and DerivativePosition (the linear swaps' UsdtSwapAccountInfo and UsdtSwapPosition, whose id carries the
+// margin mode), NativeDerivativeOrder, OrderIdResponse (the place answer) and PlaceOrderResponse (the cancel answer:
+// "errors" and "successes").
 using System.Collections.Concurrent;
 using System.Net.Http;
 using HuobiGlobalFullVendor.API;
+using HuobiGlobalFullVendor.API.Models;
 using HuobiGlobalFullVendor.Derivatives;
+using HuobiGlobalFullVendor.UsdtSwaps;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
@@ -23,7 +27,7 @@ namespace HuobiGlobalFullVendor
         private readonly ConcurrentDictionary<string, string> orderSymbols = new();
         private long tradingRequestId;
 
-        private JToken PrivatePost(string route, Dictionary<string, object> body, CancellationToken token) =>
+        private JToken PrivatePost(string route, object body, CancellationToken token) =>
             Connection.SendSigned(HttpMethod.Post, route, null, body ?? new Dictionary<string, object>(), token)["data"];
 
         /// <summary>The one derivatives account (the part's AggregateVendor's) that positions, orders and margins belong to.</summary>
@@ -45,19 +49,21 @@ namespace HuobiGlobalFullVendor
         /// asset in the derivatives account: "margin_available" is free, the rest holds positions and orders.
         /// </summary>
         protected IList<MessageCryptoAssetBalances> LoadDerivativeBalances(CancellationToken token) =>
-            (PrivatePost(Connection.AccountInfoPath, null, token) ?? new JArray()).Select(item => new MessageCryptoAssetBalances
+            (PrivatePost(Connection.AccountInfoPath, null, token) ?? new JArray())
+            .Select(item => Connection.Market == HuobiMarket.LinearSwap ? item.ToObject<UsdtSwapAccountInfo>() : item.ToObject<global::낰.AccountInfo>())
+            .Select(info => new MessageCryptoAssetBalances
             {
                 AccountId = DerivativeAccountId,
-                AssetId = ((string)(item["margin_asset"] ?? item["symbol"])).ToUpperInvariant(),
-                TotalBalance = (double)item["margin_balance"],
-                AvailableBalance = (double)item["margin_available"],
-                ReservedBalance = (double)item["margin_balance"] - (double)item["margin_available"],
-                Equity = (double)item["margin_balance"]
+                AssetId = ((info as UsdtSwapAccountInfo)?.MarginAsset ?? info.Currency).ToUpperInvariant(),
+                TotalBalance = info.MarginBalance,
+                AvailableBalance = info.MarginAvailable,
+                ReservedBalance = info.MarginBalance - info.MarginAvailable,
+                Equity = info.MarginBalance
             }).ToList();
 
         protected IList<MessageOpenPosition> LoadDerivativePositions(CancellationToken token) =>
             (PrivatePost(Connection.PositionInfoPath, null, token) ?? new JArray())
-            .Select(item => item.ToObject<DerivativePosition>())
+            .Select(item => Connection.Market == HuobiMarket.LinearSwap ? item.ToObject<UsdtSwapPosition>() : item.ToObject<DerivativePosition>())
             .Where(p => p.IsActive)
             .Select(p => new MessageOpenPosition(p.ContractCode)
             {
@@ -75,9 +81,9 @@ namespace HuobiGlobalFullVendor
             foreach (var key in instruments.Keys.Select(OrderKey).Distinct())
             {
                 var data = PrivatePost(Connection.OpenOrdersPath, new Dictionary<string, object> { [Connection.OrderKeyParameter] = key }, token);
-                foreach (var item in data?["orders"] ?? new JArray())
+                foreach (var item in data?["orders"]?.ToObject<NativeDerivativeOrder[]>() ?? Array.Empty<NativeDerivativeOrder>())
                 {
-                    var order = CreateDerivativeOrder(new MessageOpenOrder((string)item["contract_code"]), item);
+                    var order = CreateDerivativeOrder(new MessageOpenOrder(item.ContractCode), item);
                     orderSymbols[order.OrderId] = order.SymbolId;
                     result.Add(order);
                 }
@@ -86,19 +92,19 @@ namespace HuobiGlobalFullVendor
             return result;
         }
 
-        private static T CreateDerivativeOrder<T>(T order, JToken item) where T : MessageOpenOrder
+        private static T CreateDerivativeOrder<T>(T order, NativeDerivativeOrder item) where T : MessageOpenOrder
         {
-            order.OrderId = (string)item["order_id_str"] ?? (string)item["order_id"];
+            order.OrderId = item.OrderId;
             order.AccountId = DerivativeAccountId;
-            order.OrderTypeId = (string)item["order_price_type"] == "limit" ? OrderType.Limit : OrderType.Market;
-            order.Side = (string)item["direction"] == "buy" ? Side.Buy : Side.Sell;
-            order.Price = (double)item["price"];
-            order.TotalQuantity = (double)item["volume"];
-            order.FilledQuantity = (double?)item["trade_volume"] ?? 0;
-            order.Status = (double?)item["trade_volume"] > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
-            order.OriginalStatus = (string)item["status"];
+            order.OrderTypeId = item.OrderPriceType == HoubiGlobalDirevativeOrderPriceType.Limit ? OrderType.Limit : OrderType.Market;
+            order.Side = item.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell;
+            order.Price = item.Price;
+            order.TotalQuantity = item.Volume;
+            order.FilledQuantity = item.TradeVolume;
+            order.Status = item.TradeVolume > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
+            order.OriginalStatus = item.Status.ToString();
             order.TimeInForce = TimeInForce.GTC;
-            order.LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created_at"]).UtcDateTime;
+            order.LastUpdateTime = item.CreateTime;
             return order;
         }
 
@@ -188,13 +194,13 @@ namespace HuobiGlobalFullVendor
                     [global::a.az.낭넏()] = global::a.az.낭냧(),
                     [global::a.az.낭냵()] = days
                 };
-                foreach (var item in HistoryItems<global::낰.OrdersPage<JToken>>(Connection.HistoryOrdersPath, fields, parameters.CancellationToken))
+                foreach (var item in HistoryItems<global::낰.OrdersPage<JToken>>(Connection.HistoryOrdersPath, fields, parameters.CancellationToken).Select(i => i.ToObject<NativeDerivativeOrder>()))
                 {
-                    var order = CreateDerivativeOrder(new MessageOrderHistory((string)item["contract_code"]), item);
+                    var order = CreateDerivativeOrder(new MessageOrderHistory(item.ContractCode), item);
                     if (order.LastUpdateTime < parameters.From || order.LastUpdateTime > parameters.To)
                         continue;
                     // the part's ToOrderStatus
-                    order.Status = item["status"].ToObject<HoubiGlobalDirevativeOrderStatus>() switch
+                    order.Status = item.Status switch
                     {
                         HoubiGlobalDirevativeOrderStatus.PartiallyMatched => OrderStatus.PartiallyFilled,
                         HoubiGlobalDirevativeOrderStatus.FullyMatched => OrderStatus.Filled,
@@ -227,17 +233,11 @@ namespace HuobiGlobalFullVendor
             {
                 var held = (PrivatePost(Connection.PositionInfoPath, new Dictionary<string, object> { [global::a.az.낭냴()] = parameters.SymbolId }, parameters.CancellationToken) ?? new JArray())
                     .Select(p => p.ToObject<DerivativePosition>()).FirstOrDefault(p => p.ContractCode == parameters.SymbolId && p.IsActive);
-                var body = new Dictionary<string, object>
-                {
-                    [global::a.az.낭냴()] = parameters.SymbolId,
-                    ["volume"] = (long)parameters.Quantity,
-                    ["direction"] = parameters.Side == Side.Buy ? "buy" : "sell",
-                    ["offset"] = string.IsNullOrEmpty(parameters.PositionId) ? "open" : "close",
-                    [global::a.az.낭냖()] = held?.LeverRate ?? 1,
-                    ["order_price_type"] = isLimit ? "limit" : "opponent"
-                };
-                if (isLimit)
-                    body["price"] = parameters.Price;
+                var contract = new ContractSymbol { ContractCode = parameters.SymbolId };
+                var isOpen = string.IsNullOrEmpty(parameters.PositionId);
+                var body = isLimit
+                    ? PlaceOrderRequest.Create(contract, parameters.Price, (long)parameters.Quantity, parameters.Side, held?.LeverRate ?? 1, false, isOpen, TimeInForce.GTC, HoubiGlobalDirevativePlaceOrderPriceType.OrderPrice)
+                    : PlaceOrderRequest.Create(contract, (long)parameters.Quantity, parameters.Side, held?.LeverRate ?? 1, isOpen, TimeInForce.GTC);
                 var answer = PrivatePost(Connection.PlaceOrderPath, body, parameters.CancellationToken)?.ToObject<OrderIdResponse>();
                 if (answer?.IsSuccess != true)
                     return TradingOperationResult.CreateError(id, loc._("The exchange returned no order id"));

@@ -1,4 +1,6 @@
 // The entry vendor's (HuobiGlobalVendor) small helpers that the part does not hold, written from their callers.
+// The options it creates and fills are the part's HuobiVendorSettings.
+global using ConnectionOptions = HuobiGlobalFullVendor.Settings.HuobiVendorSettings;
 using System.Reflection;
 
 namespace HuobiGlobalFullVendor
@@ -8,14 +10,6 @@ namespace HuobiGlobalFullVendor
     {
         internal const string simple = "simple";
         internal const string advanced = "advanced";
-    }
-
-    /// <summary>The options the advanced connection reads from "Additional Connections".</summary>
-    internal class ConnectionOptions
-    {
-        public bool LoadUserTradesHistory { get; set; }
-        public bool LoadUserOrdersHistory { get; set; }
-        public string DerivativeAccountName { get; set; } = "USDT";
     }
 
     /// <summary>

@@ -186,10 +186,15 @@ namespace HuobiGlobalFullVendor
         public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) =>
             Owner(parameters.SymbolId)?.ModifyOrder(parameters) ?? TradingOperationResult.CreateError(0, loc._("Symbol not found"));
 
-        /// <summary>Goes to the connector of the position's symbol (a derivative position's id begins with its contract).</summary>
+        /// <summary>
+        /// Goes to the connector of the position's symbol (a derivative position's id begins with its contract; a linear
+        /// swap's ends in "_" and its margin mode).
+        /// </summary>
         public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
         {
             var id = parameters.PositionId ?? string.Empty;
+            if (id.LastIndexOf('_') is var mode and > 0)
+                id = id[..mode];
             var symbolId = parameters.Position?.Symbol?.Id ?? (id.EndsWith("LONG") ? id[..^4] : id.EndsWith("SHORT") ? id[..^5] : id);
             return Owner(symbolId)?.ClosePosition(parameters) ?? TradingOperationResult.CreateError(parameters.RequestId, loc._("Position not found"));
         }

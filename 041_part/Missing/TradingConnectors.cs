@@ -78,41 +78,41 @@ namespace HuobiGlobalFullVendor
         {
             if (!channel.StartsWith("orders#") || data == null)
                 return;
-            var orderId = (string)data["orderId"];
-            switch ((string)data["eventType"])
+            var update = data.ToObject<낣.HuobiGlobalOrderUpdate>();
+            var orderId = update.Id;
+            switch (update.EventType)
             {
                 case "trade":
-                    var type = data["orderType"].ToObject<HuobiSpotOrderType>();
-                    var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
-                    var side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell;
+                    var isLimit = update.Type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
+                    var side = update.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell;
                     PushMessage(new MessageTrade
                     {
                         TradeId = (string)data["tradeId"],
-                        SymbolId = (string)data["symbol"],
+                        SymbolId = update.Symbol,
                         AccountId = AccountId,
                         OrderId = orderId,
                         OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
                         Side = side,
-                        Price = double.Parse((string)data["tradePrice"], CultureInfo.InvariantCulture),
-                        Quantity = double.Parse((string)data["tradeVolume"], CultureInfo.InvariantCulture),
-                        DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                        Price = update.TradePrice ?? double.NaN,
+                        Quantity = update.TradeVolume ?? 0,
+                        DateTime = update.TradeTime ?? default
                     });
-                    if ((string)data["orderStatus"] == "filled")
+                    if (update.Status == HuobiSpotOrderState.Filled)
                         PushMessage(new MessageCloseOrder { OrderId = orderId });
                     else
-                        PushMessage(new MessageOpenOrder((string)data["symbol"])
+                        PushMessage(new MessageOpenOrder(update.Symbol)
                         {
                             OrderId = orderId,
                             AccountId = AccountId,
                             OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
                             Side = side,
-                            Price = isLimit ? double.Parse((string)data["orderPrice"], CultureInfo.InvariantCulture) : double.NaN,
-                            TotalQuantity = double.Parse((string)data["orderSize"], CultureInfo.InvariantCulture),
-                            FilledQuantity = double.Parse((string)data["execAmt"], CultureInfo.InvariantCulture),
+                            Price = isLimit ? update.Price : double.NaN,
+                            TotalQuantity = update.Size ?? 0,
+                            FilledQuantity = update.ExecAmt ?? 0,
                             Status = OrderStatus.PartiallyFilled,
                             OriginalStatus = (string)data["orderStatus"],
                             TimeInForce = TimeInForce.GTC,
-                            LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                            LastUpdateTime = update.TradeTime ?? default
                         });
                     break;
                 case "cancellation":

@@ -345,7 +345,7 @@ public sealed partial class HuobiTestServer
         var direction = (string)body["direction"];
         var offset = (string)body["offset"];
         var priceType = (string)body["order_price_type"];
-        var volume = (double?)body["volume"] ?? 0;
+        var volume = Number(body["volume"]) ?? 0;
         var lever = (int?)body["lever_rate"] ?? 0;
         if (contract == null || direction is not ("buy" or "sell") || offset is not ("open" or "close") || priceType is not ("limit" or "opponent")
             || volume <= 0 || volume != Math.Floor(volume) || lever <= 0)
@@ -358,7 +358,7 @@ public sealed partial class HuobiTestServer
 
         double price;
         if (priceType == "limit")
-            price = (double?)body["price"] ?? 0;
+            price = Number(body["price"]) ?? 0;
         else if (trades.TryGetValue(code, out var list) && list.Count > 0)
             price = list.OrderBy(t => t.Ms).Last().Price;
         else
@@ -406,6 +406,11 @@ public sealed partial class HuobiTestServer
         }
         return Ok(new JsonObject { ["order_id"] = id, ["order_id_str"] = id.ToString() });
     }
+
+    /// <summary>A number of the body, sent as a number or as its text (as the exchange takes both).</summary>
+    private static double? Number(JsonNode node) => node is JsonValue value && value.TryGetValue<string>(out var text)
+        ? double.Parse(text, CultureInfo.InvariantCulture)
+        : (double?)node;
 
     private HttpResponseData DerivativeCancel(string market, JsonObject body)
     {

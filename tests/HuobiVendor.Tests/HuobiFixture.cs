@@ -1,3 +1,5 @@
+global using ConnectionOptions = HuobiGlobalFullVendor.Settings.HuobiVendorSettings;
+global using Settings = HuobiGlobalFullVendor.HuobiGlobalVendor.Settings;
 using HuobiGlobalFullVendor;
 using HuobiServer;
 using TradingPlatform.BusinessLayer;

@@ -58,7 +58,7 @@ public sealed partial class HuobiVendorTests
             fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 99.5, 1);
             Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Market, 5)).Status);
             var position = vendor.GetPositions(CancellationToken.None).Single();
-            Assert.Equal(("BTC-USDT", "{냉}", Side.Buy, 5d, 99.5), (position.SymbolId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
+            Assert.Equal(("BTC-USDT", "BTC-USDTLONG_Cross", "{냉}", Side.Buy, 5d, 99.5), (position.SymbolId, position.PositionId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
 
             // Closed at 100.5: the profit (1 USDT on 5 contracts of 0.001 BTC) is booked into the margin account.
             fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 100.5, 1);

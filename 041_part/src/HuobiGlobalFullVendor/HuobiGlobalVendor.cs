@@ -7,7 +7,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace HuobiGlobalFullVendor
 {
-   public class HuobiGlobalVendor : Vendor
+   public partial class HuobiGlobalVendor : Vendor
    {
       private Vendor _vendor;
 

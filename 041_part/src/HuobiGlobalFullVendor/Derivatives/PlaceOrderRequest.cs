@@ -84,7 +84,7 @@ namespace HuobiGlobalFullVendor.Derivatives
         {
             LeverageRate = leverage;
             ClientOrderId = clientOrderId;
-            Offset = isOpen ? HoubiGlobalDirevativeOrderOffset.open : HoubiGlobalDirevativeOrderOffset.close;
+            Offset = isOpen ? HoubiGlobalDirevativeOrderOffset.Open : HoubiGlobalDirevativeOrderOffset.Close;
         }
 
         /// <summary>

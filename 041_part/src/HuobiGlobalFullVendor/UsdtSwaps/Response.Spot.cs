@@ -1,6 +1,7 @@
 using HuobiGlobalFullVendor.API;
 using HuobiGlobalFullVendor.Derivatives;
 using Newtonsoft.Json;
+using Info = 낰.AccountInfo;
 
 namespace HuobiGlobalFullVendor.UsdtSwaps {
     /// <summary>
@@ -45,6 +46,6 @@ namespace HuobiGlobalFullVendor.UsdtSwaps {
         /// margin modes stay distinct positions, e.g. the long key plus "_" and the mode's enum
         /// member text.
         /// </summary>
-        public override string Id => base.Id + "_" + TradingPlatform.BusinessLayer.EnumExtensions.GetEnumMember(MarginMode);
+        public override string Id => base.Id + "_" + TradingPlatform.BusinessLayer.Utils.EnumExtensions.GetEnumMember(MarginMode);
     }
 }

@@ -1,4 +1,5 @@
 using Newtonsoft.Json;
+using NativeDerivativeTrade = 낰.DerivativeTrade;
 
 namespace HuobiGlobalFullVendor.API.Models;
 

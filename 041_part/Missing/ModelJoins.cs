@@ -1,0 +1,52 @@
+// The few names the part's derivative order models and spot order update name and the part does not hold, written
+// from their callers: the contract a place request is for, the number and time conversions, the stream update base.
+using System.Globalization;
+using HuobiGlobalFullVendor.API;
+using Newtonsoft.Json;
+
+namespace HuobiGlobalFullVendor.API
+{
+    internal static class FormatHelper
+    {
+        /// <summary>A number as the exchange takes it in a request: invariant, in full.</summary>
+        internal static string FormatNumber(double value) => value.ToString(CultureInfo.InvariantCulture);
+    }
+
+    internal static class TimeHelper
+    {
+        /// <summary>A time in Unix milliseconds as UTC; none when none was sent.</summary>
+        internal static DateTime? ToDateTime(long? milliseconds) =>
+            milliseconds == null ? null : DateTimeOffset.FromUnixTimeMilliseconds(milliseconds.Value).UtcDateTime;
+    }
+}
+
+namespace HuobiGlobalFullVendor.Derivatives
+{
+    /// <summary>The contract a derivative place request (PlaceOrderRequest) is for.</summary>
+    internal sealed class ContractSymbol
+    {
+        public string ContractCode { get; init; }
+    }
+}
+
+namespace 낰
+{
+    internal static class 낰냗
+    {
+        /// <summary>A stream update's time (Unix milliseconds) as UTC.</summary>
+        internal static DateTime? 낿(long? milliseconds) => TimeHelper.ToDateTime(milliseconds);
+    }
+}
+
+namespace 낣
+{
+    /// <summary>What every event of the spot private order stream carries: its kind and the order's type.</summary>
+    internal class 낣냶
+    {
+        [JsonProperty("eventType")]
+        public string EventType { get; set; }
+
+        [JsonProperty("orderType")]
+        public HuobiSpotOrderType Type { get; set; }
+    }
+}
