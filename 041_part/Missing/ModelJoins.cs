@@ -50,3 +50,77 @@ namespace 낣
         public HuobiSpotOrderType Type { get; set; }
     }
 }
+
+// The bases and types the left-out request, message and settings classes name and no file holds, written from them:
+// they name no member of these, so these hold none.
+namespace HuobiGlobalFullVendor.Settings
+{
+    internal abstract class ConnectionSettingsBase
+    {
+    }
+}
+
+namespace HuobiGlobal.Messages
+{
+    internal abstract class HuobiGlobalMessage
+    {
+    }
+}
+
+namespace 낣
+{
+    internal class 낣낿
+    {
+    }
+
+    internal class 낣냯
+    {
+    }
+
+    internal class 낣냬
+    {
+    }
+
+    internal class 낣낭
+    {
+    }
+
+    internal class 낣넎
+    {
+    }
+
+    internal class 낣낒
+    {
+    }
+
+    internal interface 낣낰
+    {
+        string AccountId { get; }
+    }
+}
+
+namespace 낰
+{
+    internal class 낰냲
+    {
+    }
+}
+
+namespace HuobiGlobalFullVendor.API
+{
+    /// <summary>A contract's leverage: its current rate and the rates it allows (the leverage selector's items).</summary>
+    internal interface HuobiGlobalDirectionMode
+    {
+        int LeverageRate { get; }
+        int[] AvailableLeverageRates { get; }
+    }
+
+    /// <summary>A linear swap's leverage in both margin modes: isolated (the base's) and cross.</summary>
+    internal class HuobiSwapUsdtSymbol : HuobiGlobalDirectionMode
+    {
+        public int LeverageRate { get; set; }
+        public int[] AvailableLeverageRates { get; set; }
+        public int CrossLeverageRate { get; set; }
+        public int[] AvailableCrossLeverageRates { get; set; }
+    }
+}

@@ -26,6 +26,9 @@ namespace a
         internal static string 냉() => "{냉}";
         // the order form's quantity setting the spot balance calculator (낰.낰냰) names its dimension on
         internal static string 낒냶() => "{낒냶}";
+        // the channel actions the left-out subscription request and channel action name (subscribe, unsubscribe)
+        internal static string 낒냴() => "{낒냴}";
+        internal static string 낒냮() => "{낒냮}";
 
         // the margin-mode client's (isolated) routes: accounts, positions, open orders, place, cancel
         internal static string 낭낟() => "{낭낟}";

@@ -1,5 +1,6 @@
 using System;
 using Newtonsoft.Json;
+using Tradeitem = 낰.TradeItem;
 
 namespace HuobiGlobalFullVendor.Protocol.REST
 {
