@@ -137,7 +137,7 @@ namespace HuobiGlobalFullVendor
 
         /// <summary>
         /// The market's fills of the range (all transaction types), as the part's derivatives vendor loads them; the
-        /// part's DerivativeTrade reads each. An error is shown as a refusal and what was loaded so far is returned.
+        /// part's DerivativeMatchTrade reads each. An error is shown as a refusal and what was loaded so far is returned.
         /// </summary>
         protected IList<MessageTrade> LoadDerivativeTrades(TradesHistoryRequestParameters parameters)
         {
@@ -150,16 +150,16 @@ namespace HuobiGlobalFullVendor
                 var fields = new Dictionary<string, object> { [global::a.az.낭낽()] = (int)HoubiGlobalDirevativeTradeTransactionType.All, [global::a.az.낭냵()] = days };
                 foreach (var item in HistoryItems<global::낰.TradesPage<JToken>>(Connection.FillsPath, fields, parameters.CancellationToken))
                 {
-                    var trade = item.ToObject<global::낰.DerivativeTrade>();
+                    var trade = item.ToObject<global::낣.DerivativeMatchTrade>();
                     if (trade.CreateTime < parameters.From || trade.CreateTime > parameters.To)
                         continue;
                     result.Add(new MessageTrade
                     {
                         AccountId = DerivativeAccountId,
                         Price = trade.Price,
-                        OrderId = (string)item["order_id_str"] ?? (string)item["order_id"],
-                        Side = (string)item["direction"] == "buy" ? Side.Buy : Side.Sell,
-                        SymbolId = (string)item["contract_code"],
+                        OrderId = trade.OrderId,
+                        Side = trade.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell,
+                        SymbolId = trade.ContractCode,
                         Quantity = trade.Volume,
                         DateTime = trade.CreateTime,
                         TradeId = trade.TradeId,

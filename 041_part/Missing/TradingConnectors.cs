@@ -71,7 +71,8 @@ namespace HuobiGlobalFullVendor
         }
 
         /// <summary>
-        /// An order event of the private stream: a fill ("trade") is the account's trade and leaves the order partly
+        /// An order event of the private stream (the part's HuobiGlobalOrderUpdate; a fill's id is its
+        /// HuobiGlobalTradeUpdate's): a fill ("trade") is the account's trade and leaves the order partly
         /// filled or closes it when filled; a cancellation closes the order.
         /// </summary>
         private void OnPrivateData(string channel, JToken data)
@@ -87,7 +88,7 @@ namespace HuobiGlobalFullVendor
                     var side = update.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell;
                     PushMessage(new MessageTrade
                     {
-                        TradeId = (string)data["tradeId"],
+                        TradeId = data.ToObject<낣.HuobiGlobalTradeUpdate>().TradeId.ToString(),
                         SymbolId = update.Symbol,
                         AccountId = AccountId,
                         OrderId = orderId,
@@ -110,7 +111,7 @@ namespace HuobiGlobalFullVendor
                             TotalQuantity = update.Size ?? 0,
                             FilledQuantity = update.ExecAmt ?? 0,
                             Status = OrderStatus.PartiallyFilled,
-                            OriginalStatus = (string)data["orderStatus"],
+                            OriginalStatus = TradingPlatform.BusinessLayer.Utils.EnumExtensions.GetEnumMember(update.Status),
                             TimeInForce = TimeInForce.GTC,
                             LastUpdateTime = update.TradeTime ?? default
                         });

@@ -307,7 +307,7 @@ public sealed partial class HuobiTestServer
                 // A filled order's one fill, at its price (the server takes no fee).
                 return Ok(HistoryPage(market, body, "trades", o => (int)o["status"] == 6 ? new JsonObject
                 {
-                    ["trade_id"] = (long)o["order_id"], ["order_id"] = (long)o["order_id"], ["order_id_str"] = (string)o["order_id_str"],
+                    ["trade_id"] = (long)o["order_id"], ["match_id"] = (long)o["order_id"], ["order_id"] = (long)o["order_id"], ["order_id_str"] = (string)o["order_id_str"],
                     ["contract_code"] = (string)o["contract_code"], ["direction"] = (string)o["direction"], ["offset"] = (string)o["offset"],
                     ["trade_volume"] = (double)o["volume"], ["trade_price"] = (double)o["price"], ["trade_fee"] = 0,
                     ["fee_asset"] = market == "linear" ? "USDT" : (string)o["symbol"], ["role"] = "taker", ["created_at"] = (long)o["created_at"]
