@@ -7,6 +7,7 @@ using System.Net.Http;
 using System.Net.WebSockets;
 using System.Text;
 using HuobiGlobalFullVendor.API;
+using HuobiGlobalFullVendor.Connection;
 using HuobiGlobalVendor;
 using HuobiGlobalVendor.SignGeneration;
 using Newtonsoft.Json;
@@ -34,9 +35,9 @@ namespace HuobiGlobalFullVendor
     {
         protected readonly HttpClient http = new() { Timeout = TimeSpan.FromSeconds(30) };
 
-        protected HuobiConnectionBase(HuobiEndpoint endpoint) => Endpoint = endpoint;
+        protected HuobiConnectionBase(HuobiConnectionSettings endpoint) => Endpoint = endpoint;
 
-        public HuobiEndpoint Endpoint { get; }
+        public HuobiConnectionSettings Endpoint { get; }
 
         public abstract HuobiMarket Market { get; }
 
@@ -72,7 +73,7 @@ namespace HuobiGlobalFullVendor
 
         public JToken Get(string path, IEnumerable<KeyValuePair<string, string>> query, CancellationToken token)
         {
-            var url = new Uri(Endpoint.RestUri, path);
+            var url = new Uri(new Uri(Endpoint.RestEndpoint), path);
             var text = query == null ? url.ToString() : url + "?" + string.Join("&", query.Select(p => Uri.EscapeDataString(p.Key) + "=" + Uri.EscapeDataString(p.Value)));
             using var response = http.GetAsync(text, token).GetAwaiter().GetResult();
             return Read(response, token);
@@ -105,13 +106,13 @@ namespace HuobiGlobalFullVendor
         public JToken SendSigned(HttpMethod method, string path, HuobiGlobalParametersCollection query, object body, CancellationToken token)
         {
             var parameters = new HuobiGlobalParametersCollection(query)
-                .AddParam("AccessKeyId", Endpoint.ApplicationId)
+                .AddParam("AccessKeyId", Endpoint.ApiKey)
                 .AddParam("SignatureMethod", "HmacSHA256")
                 .AddParam("SignatureVersion", "2")
                 .AddParam("Timestamp", Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss"));
-            var url = new Uri(Endpoint.RestUri, path);
+            var url = new Uri(new Uri(Endpoint.RestEndpoint), path);
             var signed = parameters.BuildParams();
-            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.AccessToken, method.Method, url.Authority, url.AbsolutePath, signed);
+            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.SecretKey, method.Method, url.Authority, url.AbsolutePath, signed);
 
             using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
             if (method == HttpMethod.Post)
@@ -123,7 +124,7 @@ namespace HuobiGlobalFullVendor
         public void OpenStream(CancellationToken token)
         {
             Stream?.Dispose();
-            Stream = new HuobiMarketStream(Endpoint.WebSocketUri);
+            Stream = new HuobiMarketStream(Endpoint.MarketDataWss);
             Stream.Connect(token);
         }
 
@@ -142,7 +143,7 @@ namespace HuobiGlobalFullVendor
 
     internal class HuobiApiConnection : HuobiConnectionBase
     {
-        public HuobiApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiApiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
         public override HuobiMarket Market => HuobiMarket.Spot;
         public override string SymbolsPath => "v1/common/symbols";
         public override string KlinePath => "market/history/kline";
@@ -151,7 +152,7 @@ namespace HuobiGlobalFullVendor
 
     internal class HuobiApifConnection : HuobiConnectionBase
     {
-        public HuobiApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiApifConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
         public override HuobiMarket Market => HuobiMarket.Futures;
         public override string SymbolsPath => "api/v1/contract_contract_info";
         public override string KlinePath => "market/history/kline";
@@ -165,7 +166,7 @@ namespace HuobiGlobalFullVendor
 
     internal class HuobiApisConnection : HuobiConnectionBase
     {
-        public HuobiApisConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiApisConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
         public override HuobiMarket Market => HuobiMarket.LinearSwap;
         public override string SymbolsPath => "linear-swap-api/v1/swap_contract_info";
         public override string KlinePath => "linear-swap-ex/market/history/kline";
@@ -181,7 +182,7 @@ namespace HuobiGlobalFullVendor
 
     internal class HuobiApiiConnection : HuobiConnectionBase
     {
-        public HuobiApiiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiApiiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
         public override HuobiMarket Market => HuobiMarket.InverseSwap;
         public override string SymbolsPath => "swap-api/v1/swap_contract_info";
         public override string KlinePath => "swap-ex/market/history/kline";
@@ -197,23 +198,23 @@ namespace HuobiGlobalFullVendor
     /// <summary>The spot connection with the keys: signed private REST requests (the base's SendSigned).</summary>
     internal class HuobiTradingApiConnection : HuobiApiConnection
     {
-        public HuobiTradingApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     /// <summary>The derivative connections with the keys: signed private routes of the market (the base's SendSigned).</summary>
     internal class HuobiTradingApifConnection : HuobiApifConnection
     {
-        public HuobiTradingApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApifConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     internal class HuobiTradingApisConnection : HuobiApisConnection
     {
-        public HuobiTradingApisConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApisConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     internal class HuobiTradingApiiConnection : HuobiApiiConnection
     {
-        public HuobiTradingApiiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApiiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     /// <summary>

@@ -54,11 +54,11 @@ namespace HuobiGlobalFullVendor
                     instruments[instrument.Id] = instrument;
                 Connection.OpenStream(token);
                 Connection.Stream.Data += OnStreamData;
-                return ConnectionResult.CreateSuccess(Connection.Endpoint.Name, null);
+                return ConnectionResult.CreateSuccess(Connection.Endpoint.ConnectionName, null);
             }
             catch (Exception ex) when (token.IsCancellationRequested && ex is OperationCanceledException)
             {
-                return ConnectionResult.CreateCancelled(Connection.Endpoint.Name);
+                return ConnectionResult.CreateCancelled(Connection.Endpoint.ConnectionName);
             }
             catch (Exception ex)
             {

@@ -2,26 +2,11 @@
 // absent from the part, written from their callers. The host fields default to the exchange's hosts (the part's
 // HuobiGlobalConsts.SpotHost and DerivativesHost); a setting of the program or a test points them elsewhere. They stand
 // in the entry class, as the part's namespace HuobiGlobalFullVendor.Settings (its settings classes) takes the name.
+// Each market's addresses and the connection's keys are the part's HuobiConnectionSettings.
+using HuobiGlobalFullVendor.Connection;
+
 namespace HuobiGlobalFullVendor
 {
-    /// <summary>One market's addresses and the credentials of the connection.</summary>
-    internal sealed class HuobiEndpoint
-    {
-        public string Name { get; init; }
-        public Uri RestUri { get; init; }
-        public Uri WebSocketUri { get; init; }
-        /// <summary>The private (account) WebSocket; the spot market's only.</summary>
-        public Uri TradingWebSocketUri { get; init; }
-        /// <summary>The "Access Key" (spot) or "Sender CompId" (derivatives) selector's value.</summary>
-        public string KeyId { get; init; }
-        /// <summary>The API access key (the "ApplicationId" setting); null in simple mode.</summary>
-        public string ApplicationId { get; init; }
-        /// <summary>The API secret key (the "AccessToken" setting); null in simple mode.</summary>
-        public string AccessToken { get; init; }
-
-        public bool IsTrading => !string.IsNullOrEmpty(ApplicationId) && !string.IsNullOrEmpty(AccessToken);
-    }
-
     public partial class HuobiGlobalVendor
     {
         internal static class Settings
@@ -31,31 +16,24 @@ namespace HuobiGlobalFullVendor
             /// <summary>The spot private stream (the part's HuobiGlobalConsts.SpotWebsocketUrl).</summary>
             public static string SpotTradingWebSocketUrl { get; set; } = "wss://api.huobi.pro/ws/v2";
             public static string DerivativesRestUrl { get; set; } = "https://api.hbdm.com";
-            /// <summary>The derivatives WebSocket host; each market adds its own path.</summary>
+            /// <summary>The derivatives WebSocket host; each market adds its own paths (market data, account notifications).</summary>
             public static string DerivativesWebSocketUrl { get; set; } = "wss://api.hbdm.com";
 
-            public static HuobiEndpoint SpotURI(string name, string keyId, string applicationId, string accessToken) =>
-                Create(name, SpotRestUrl, SpotWebSocketUrl, keyId, applicationId, accessToken, SpotTradingWebSocketUrl);
+            /// <summary>The "Access Key" (spot) or "Sender CompId" (derivatives) selector's value (keyId) names nothing the connection sends.</summary>
+            public static HuobiConnectionSettings SpotURI(string name, string keyId, string applicationId, string accessToken) =>
+                new(SpotRestUrl.TrimEnd('/') + "/", SpotWebSocketUrl, SpotTradingWebSocketUrl, name, applicationId, accessToken);
 
-            public static HuobiEndpoint FuturesURI(string name, string keyId, string applicationId, string accessToken) =>
-                Create(name, DerivativesRestUrl, DerivativesWebSocketUrl.TrimEnd('/') + "/ws", keyId, applicationId, accessToken);
+            public static HuobiConnectionSettings FuturesURI(string name, string keyId, string applicationId, string accessToken) =>
+                Derivatives(name, "/ws", "/notification", applicationId, accessToken);
 
-            public static HuobiEndpoint SwapLinearURI(string name, string keyId, string applicationId, string accessToken) =>
-                Create(name, DerivativesRestUrl, DerivativesWebSocketUrl.TrimEnd('/') + "/linear-swap-ws", keyId, applicationId, accessToken);
+            public static HuobiConnectionSettings SwapLinearURI(string name, string keyId, string applicationId, string accessToken) =>
+                Derivatives(name, "/linear-swap-ws", "/linear-swap-notification", applicationId, accessToken);
 
-            public static HuobiEndpoint SwapInverseURI(string name, string keyId, string applicationId, string accessToken) =>
-                Create(name, DerivativesRestUrl, DerivativesWebSocketUrl.TrimEnd('/') + "/swap-ws", keyId, applicationId, accessToken);
+            public static HuobiConnectionSettings SwapInverseURI(string name, string keyId, string applicationId, string accessToken) =>
+                Derivatives(name, "/swap-ws", "/swap-notification", applicationId, accessToken);
 
-            private static HuobiEndpoint Create(string name, string rest, string ws, string keyId, string applicationId, string accessToken, string tradingWs = null) => new()
-            {
-                TradingWebSocketUri = tradingWs == null ? null : new Uri(tradingWs),
-                Name = name,
-                RestUri = new Uri(rest.TrimEnd('/') + "/"),
-                WebSocketUri = new Uri(ws),
-                KeyId = keyId,
-                ApplicationId = applicationId,
-                AccessToken = accessToken
-            };
+            private static HuobiConnectionSettings Derivatives(string name, string marketPath, string tradingPath, string applicationId, string accessToken) =>
+                new(DerivativesRestUrl.TrimEnd('/') + "/", DerivativesWebSocketUrl.TrimEnd('/') + marketPath, DerivativesWebSocketUrl.TrimEnd('/') + tradingPath, name, applicationId, accessToken);
         }
     }
 }

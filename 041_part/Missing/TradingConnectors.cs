@@ -51,7 +51,7 @@ namespace HuobiGlobalFullVendor
                 AccountId = (string)chosen["id"];
 
                 // The account's order events: fills and the exchange's cancels reach the core.
-                privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWebSocketUri, Connection.Endpoint.ApplicationId, Connection.Endpoint.AccessToken);
+                privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWss, Connection.Endpoint.ApiKey, Connection.Endpoint.SecretKey);
                 privateStream.Data += OnPrivateData;
                 privateStream.Connect(parameters.CancellationToken, 낰.낰냈.낻넁);
                 return result;
