@@ -22,15 +22,6 @@ namespace HuobiGlobalFullVendor
         public HuobiApiException(string message) : base(message) { }
     }
 
-    /// <summary>The kinds of market the four connections serve.</summary>
-    internal enum HuobiMarket
-    {
-        Spot,
-        Futures,
-        LinearSwap,
-        InverseSwap
-    }
-
     internal abstract class HuobiConnectionBase : IDisposable
     {
         protected readonly HttpClient http = new() { Timeout = TimeSpan.FromSeconds(30) };
@@ -39,7 +30,8 @@ namespace HuobiGlobalFullVendor
 
         public HuobiConnectionSettings Endpoint { get; }
 
-        public abstract HuobiMarket Market { get; }
+        /// <summary>The kind of market the connection serves (the part's symbol kinds).</summary>
+        public abstract HuobiSymbolType Market { get; }
 
         /// <summary>The REST route of the market's instruments.</summary>
         public abstract string SymbolsPath { get; }
@@ -144,7 +136,7 @@ namespace HuobiGlobalFullVendor
     internal class HuobiApiConnection : HuobiConnectionBase
     {
         public HuobiApiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.Spot;
+        public override HuobiSymbolType Market => HuobiSymbolType.Spot;
         public override string SymbolsPath => "v1/common/symbols";
         public override string KlinePath => "market/history/kline";
         public override string KlineSymbolParameter => "symbol";
@@ -153,7 +145,7 @@ namespace HuobiGlobalFullVendor
     internal class HuobiApifConnection : HuobiConnectionBase
     {
         public HuobiApifConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.Futures;
+        public override HuobiSymbolType Market => HuobiSymbolType.Futures;
         public override string SymbolsPath => "api/v1/contract_contract_info";
         public override string KlinePath => "market/history/kline";
         public override string KlineSymbolParameter => "symbol";
@@ -167,7 +159,7 @@ namespace HuobiGlobalFullVendor
     internal class HuobiApisConnection : HuobiConnectionBase
     {
         public HuobiApisConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.LinearSwap;
+        public override HuobiSymbolType Market => HuobiSymbolType.UsdtSwap;
         public override string SymbolsPath => "linear-swap-api/v1/swap_contract_info";
         public override string KlinePath => "linear-swap-ex/market/history/kline";
         /// <summary>The part's margin-mode derivative client's routes (its isolated ones).</summary>
@@ -183,7 +175,7 @@ namespace HuobiGlobalFullVendor
     internal class HuobiApiiConnection : HuobiConnectionBase
     {
         public HuobiApiiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.InverseSwap;
+        public override HuobiSymbolType Market => HuobiSymbolType.Swap;
         public override string SymbolsPath => "swap-api/v1/swap_contract_info";
         public override string KlinePath => "swap-ex/market/history/kline";
         public override string PrivatePathPrefix => "swap-api/v1/swap_";

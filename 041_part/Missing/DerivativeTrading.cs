@@ -50,7 +50,7 @@ namespace HuobiGlobalFullVendor
         /// </summary>
         protected IList<MessageCryptoAssetBalances> LoadDerivativeBalances(CancellationToken token) =>
             (PrivatePost(Connection.AccountInfoPath, null, token) ?? new JArray())
-            .Select(item => Connection.Market == HuobiMarket.LinearSwap ? item.ToObject<UsdtSwapAccountInfo>() : item.ToObject<global::낰.AccountInfo>())
+            .Select(item => Connection.Market == HuobiSymbolType.UsdtSwap ? item.ToObject<UsdtSwapAccountInfo>() : item.ToObject<global::낰.AccountInfo>())
             .Select(info => new MessageCryptoAssetBalances
             {
                 AccountId = DerivativeAccountId,
@@ -63,7 +63,7 @@ namespace HuobiGlobalFullVendor
 
         protected IList<MessageOpenPosition> LoadDerivativePositions(CancellationToken token) =>
             (PrivatePost(Connection.PositionInfoPath, null, token) ?? new JArray())
-            .Select(item => Connection.Market == HuobiMarket.LinearSwap ? item.ToObject<UsdtSwapPosition>() : item.ToObject<DerivativePosition>())
+            .Select(item => Connection.Market == HuobiSymbolType.UsdtSwap ? item.ToObject<UsdtSwapPosition>() : item.ToObject<DerivativePosition>())
             .Where(p => p.IsActive)
             .Select(p => new MessageOpenPosition(p.ContractCode)
             {
