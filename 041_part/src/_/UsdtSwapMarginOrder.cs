@@ -3,6 +3,7 @@ namespace 낣
     using 낰;
     using HuobiGlobalFullVendor.API;
     using Newtonsoft.Json;
+    using 낰넀 = HuobiGlobalFullVendor.API.Models.NativeDerivativeOrder;
 
     /// <summary>
     /// Adds the same three margin fields to the 낰넀 record, with the same JSON keys as
