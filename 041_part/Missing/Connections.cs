@@ -7,6 +7,7 @@ using System.Net.Http;
 using System.Net.WebSockets;
 using System.Text;
 using HuobiGlobalFullVendor.API;
+using HuobiGlobalFullVendor.Connection;
 using HuobiGlobalVendor;
 using HuobiGlobalVendor.SignGeneration;
 using Newtonsoft.Json;
@@ -21,24 +22,16 @@ namespace HuobiGlobalFullVendor
         public HuobiApiException(string message) : base(message) { }
     }
 
-    /// <summary>The kinds of market the four connections serve.</summary>
-    internal enum HuobiMarket
-    {
-        Spot,
-        Futures,
-        LinearSwap,
-        InverseSwap
-    }
-
     internal abstract class HuobiConnectionBase : IDisposable
     {
         protected readonly HttpClient http = new() { Timeout = TimeSpan.FromSeconds(30) };
 
-        protected HuobiConnectionBase(HuobiEndpoint endpoint) => Endpoint = endpoint;
+        protected HuobiConnectionBase(HuobiConnectionSettings endpoint) => Endpoint = endpoint;
 
-        public HuobiEndpoint Endpoint { get; }
+        public HuobiConnectionSettings Endpoint { get; }
 
-        public abstract HuobiMarket Market { get; }
+        /// <summary>The kind of market the connection serves (the part's symbol kinds).</summary>
+        public abstract HuobiSymbolType Market { get; }
 
         /// <summary>The REST route of the market's instruments.</summary>
         public abstract string SymbolsPath { get; }
@@ -53,7 +46,7 @@ namespace HuobiGlobalFullVendor
         /// The derivative markets' private routes. A market whose routes the part's derivative REST clients name (through
         /// their hidden accessors) takes those; the futures market, whose routes no part client names, and the
         /// coin-margined swaps' accounts and positions (which their client doesn't name) keep the market's route
-        /// prefix and the route's name.
+        /// prefix and the route's name (the futures' histories too).
         /// </summary>
         public virtual string PrivatePathPrefix => null;
         public virtual string AccountInfoPath => PrivatePathPrefix + "account_info";
@@ -61,7 +54,7 @@ namespace HuobiGlobalFullVendor
         public virtual string OpenOrdersPath => PrivatePathPrefix + "openorders";
         public virtual string PlaceOrderPath => PrivatePathPrefix + "order";
         public virtual string CancelOrderPath => PrivatePathPrefix + "cancel";
-        /// <summary>The order-history and fills routes, where a part client names them (the futures market's none: null).</summary>
+        /// <summary>The order-history and fills routes: the swaps' as their part clients name them, the futures' by the prefix.</summary>
         public virtual string HistoryOrdersPath => null;
         public virtual string FillsPath => null;
 
@@ -72,7 +65,7 @@ namespace HuobiGlobalFullVendor
 
         public JToken Get(string path, IEnumerable<KeyValuePair<string, string>> query, CancellationToken token)
         {
-            var url = new Uri(Endpoint.RestUri, path);
+            var url = new Uri(new Uri(Endpoint.RestEndpoint), path);
             var text = query == null ? url.ToString() : url + "?" + string.Join("&", query.Select(p => Uri.EscapeDataString(p.Key) + "=" + Uri.EscapeDataString(p.Value)));
             using var response = http.GetAsync(text, token).GetAwaiter().GetResult();
             return Read(response, token);
@@ -105,17 +98,17 @@ namespace HuobiGlobalFullVendor
         public JToken SendSigned(HttpMethod method, string path, HuobiGlobalParametersCollection query, object body, CancellationToken token)
         {
             var parameters = new HuobiGlobalParametersCollection(query)
-                .AddParam("AccessKeyId", Endpoint.ApplicationId)
+                .AddParam("AccessKeyId", Endpoint.ApiKey)
                 .AddParam("SignatureMethod", "HmacSHA256")
                 .AddParam("SignatureVersion", "2")
                 .AddParam("Timestamp", Core.Instance.TimeUtils.DateTimeUtcNow.ToString("yyyy-MM-ddTHH:mm:ss"));
-            var url = new Uri(Endpoint.RestUri, path);
+            var url = new Uri(new Uri(Endpoint.RestEndpoint), path);
             var signed = parameters.BuildParams();
-            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.AccessToken, method.Method, url.Authority, url.AbsolutePath, signed);
+            var signature = HuobiGlobalSigner.CreateSignature(Endpoint.SecretKey, method.Method, url.Authority, url.AbsolutePath, signed);
 
             using var request = new HttpRequestMessage(method, url + "?" + signed + "&Signature=" + Uri.EscapeDataString(signature));
             if (method == HttpMethod.Post)
-                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body), Encoding.UTF8, "application/json");
+                request.Content = new StringContent(body == null ? "{}" : JsonConvert.SerializeObject(body, new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore }), Encoding.UTF8, "application/json");
             using var response = http.SendAsync(request, token).GetAwaiter().GetResult();
             return Read(response, token);
         }
@@ -123,7 +116,7 @@ namespace HuobiGlobalFullVendor
         public void OpenStream(CancellationToken token)
         {
             Stream?.Dispose();
-            Stream = new HuobiMarketStream(Endpoint.WebSocketUri);
+            Stream = new HuobiMarketStream(Endpoint.MarketDataWss);
             Stream.Connect(token);
         }
 
@@ -142,8 +135,8 @@ namespace HuobiGlobalFullVendor
 
     internal class HuobiApiConnection : HuobiConnectionBase
     {
-        public HuobiApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.Spot;
+        public HuobiApiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
+        public override HuobiSymbolType Market => HuobiSymbolType.Spot;
         public override string SymbolsPath => "v1/common/symbols";
         public override string KlinePath => "market/history/kline";
         public override string KlineSymbolParameter => "symbol";
@@ -151,20 +144,22 @@ namespace HuobiGlobalFullVendor
 
     internal class HuobiApifConnection : HuobiConnectionBase
     {
-        public HuobiApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.Futures;
+        public HuobiApifConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
+        public override HuobiSymbolType Market => HuobiSymbolType.Futures;
         public override string SymbolsPath => "api/v1/contract_contract_info";
         public override string KlinePath => "market/history/kline";
         public override string KlineSymbolParameter => "symbol";
         public override string PrivatePathPrefix => "api/v1/contract_";
         /// <summary>Futures orders are cancelled and listed by the coin ("BTC").</summary>
         public override string OrderKeyParameter => "symbol";
+        public override string HistoryOrdersPath => PrivatePathPrefix + "hisorders";
+        public override string FillsPath => PrivatePathPrefix + "matchresults";
     }
 
     internal class HuobiApisConnection : HuobiConnectionBase
     {
-        public HuobiApisConnection(HuobiEndpoint endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.LinearSwap;
+        public HuobiApisConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
+        public override HuobiSymbolType Market => HuobiSymbolType.UsdtSwap;
         public override string SymbolsPath => "linear-swap-api/v1/swap_contract_info";
         public override string KlinePath => "linear-swap-ex/market/history/kline";
         /// <summary>The part's margin-mode derivative client's routes (its isolated ones).</summary>
@@ -179,8 +174,8 @@ namespace HuobiGlobalFullVendor
 
     internal class HuobiApiiConnection : HuobiConnectionBase
     {
-        public HuobiApiiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
-        public override HuobiMarket Market => HuobiMarket.InverseSwap;
+        public HuobiApiiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
+        public override HuobiSymbolType Market => HuobiSymbolType.Swap;
         public override string SymbolsPath => "swap-api/v1/swap_contract_info";
         public override string KlinePath => "swap-ex/market/history/kline";
         public override string PrivatePathPrefix => "swap-api/v1/swap_";
@@ -195,23 +190,23 @@ namespace HuobiGlobalFullVendor
     /// <summary>The spot connection with the keys: signed private REST requests (the base's SendSigned).</summary>
     internal class HuobiTradingApiConnection : HuobiApiConnection
     {
-        public HuobiTradingApiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     /// <summary>The derivative connections with the keys: signed private routes of the market (the base's SendSigned).</summary>
     internal class HuobiTradingApifConnection : HuobiApifConnection
     {
-        public HuobiTradingApifConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApifConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     internal class HuobiTradingApisConnection : HuobiApisConnection
     {
-        public HuobiTradingApisConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApisConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     internal class HuobiTradingApiiConnection : HuobiApiiConnection
     {
-        public HuobiTradingApiiConnection(HuobiEndpoint endpoint) : base(endpoint) { }
+        public HuobiTradingApiiConnection(HuobiConnectionSettings endpoint) : base(endpoint) { }
     }
 
     /// <summary>

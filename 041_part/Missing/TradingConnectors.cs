@@ -51,7 +51,7 @@ namespace HuobiGlobalFullVendor
                 AccountId = (string)chosen["id"];
 
                 // The account's order events: fills and the exchange's cancels reach the core.
-                privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWebSocketUri, Connection.Endpoint.ApplicationId, Connection.Endpoint.AccessToken);
+                privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWss, Connection.Endpoint.ApiKey, Connection.Endpoint.SecretKey);
                 privateStream.Data += OnPrivateData;
                 privateStream.Connect(parameters.CancellationToken, 낰.낰냈.낻넁);
                 return result;
@@ -71,48 +71,49 @@ namespace HuobiGlobalFullVendor
         }
 
         /// <summary>
-        /// An order event of the private stream: a fill ("trade") is the account's trade and leaves the order partly
+        /// An order event of the private stream (the part's HuobiGlobalOrderUpdate; a fill's id is its
+        /// HuobiGlobalTradeUpdate's): a fill ("trade") is the account's trade and leaves the order partly
         /// filled or closes it when filled; a cancellation closes the order.
         /// </summary>
         private void OnPrivateData(string channel, JToken data)
         {
             if (!channel.StartsWith("orders#") || data == null)
                 return;
-            var orderId = (string)data["orderId"];
-            switch ((string)data["eventType"])
+            var update = data.ToObject<낣.HuobiGlobalOrderUpdate>();
+            var orderId = update.Id;
+            switch (update.EventType)
             {
                 case "trade":
-                    var type = data["orderType"].ToObject<HuobiSpotOrderType>();
-                    var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
-                    var side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell;
+                    var isLimit = update.Type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
+                    var side = update.Side == HoubiGlobalSide.Buy ? Side.Buy : Side.Sell;
                     PushMessage(new MessageTrade
                     {
-                        TradeId = (string)data["tradeId"],
-                        SymbolId = (string)data["symbol"],
+                        TradeId = data.ToObject<낣.HuobiGlobalTradeUpdate>().TradeId.ToString(),
+                        SymbolId = update.Symbol,
                         AccountId = AccountId,
                         OrderId = orderId,
                         OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
                         Side = side,
-                        Price = double.Parse((string)data["tradePrice"], CultureInfo.InvariantCulture),
-                        Quantity = double.Parse((string)data["tradeVolume"], CultureInfo.InvariantCulture),
-                        DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                        Price = update.TradePrice ?? double.NaN,
+                        Quantity = update.TradeVolume ?? 0,
+                        DateTime = update.TradeTime ?? default
                     });
-                    if ((string)data["orderStatus"] == "filled")
+                    if (update.Status == HuobiSpotOrderState.Filled)
                         PushMessage(new MessageCloseOrder { OrderId = orderId });
                     else
-                        PushMessage(new MessageOpenOrder((string)data["symbol"])
+                        PushMessage(new MessageOpenOrder(update.Symbol)
                         {
                             OrderId = orderId,
                             AccountId = AccountId,
                             OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
                             Side = side,
-                            Price = isLimit ? double.Parse((string)data["orderPrice"], CultureInfo.InvariantCulture) : double.NaN,
-                            TotalQuantity = double.Parse((string)data["orderSize"], CultureInfo.InvariantCulture),
-                            FilledQuantity = double.Parse((string)data["execAmt"], CultureInfo.InvariantCulture),
+                            Price = isLimit ? update.Price : double.NaN,
+                            TotalQuantity = update.Size ?? 0,
+                            FilledQuantity = update.ExecAmt ?? 0,
                             Status = OrderStatus.PartiallyFilled,
-                            OriginalStatus = (string)data["orderStatus"],
+                            OriginalStatus = TradingPlatform.BusinessLayer.Utils.EnumExtensions.GetEnumMember(update.Status),
                             TimeInForce = TimeInForce.GTC,
-                            LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)data["tradeTime"]).UtcDateTime
+                            LastUpdateTime = update.TradeTime ?? default
                         });
                     break;
                 case "cancellation":
@@ -256,27 +257,52 @@ namespace HuobiGlobalFullVendor
             return result.OrderBy(t => t.DateTime).ToList();
         }
 
+        /// <summary>The account's orders of the range that are done (filled or cancelled), per symbol asked (all spot pairs when none).</summary>
+        public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters)
+        {
+            var result = new List<MessageOrderHistory>();
+            foreach (var symbolId in parameters.SymbolIds?.Where(OwnsSymbol) ?? instruments.Keys)
+            {
+                var query = new HuobiGlobalParametersCollection()
+                    .AddParam("symbol", symbolId)
+                    .AddParam("states", "filled,partial-canceled,canceled")
+                    .AddParam("start-time", new DateTimeOffset(parameters.From).ToUnixTimeMilliseconds().ToString())
+                    .AddParam("end-time", new DateTimeOffset(parameters.To).ToUnixTimeMilliseconds().ToString());
+                foreach (var item in trading.SendSigned(HttpMethod.Get, "v1/order/orders", query, null, parameters.CancellationToken)["data"] ?? new JArray())
+                {
+                    var order = CreateOrder(new MessageOrderHistory((string)item["symbol"]), item);
+                    order.Status = item["state"].ToObject<HuobiSpotOrderState>() == HuobiSpotOrderState.Filled ? OrderStatus.Filled : OrderStatus.Cancelled;
+                    result.Add(order);
+                }
+            }
+
+            return result;
+        }
+
+        /// <summary>Every spot symbol and account gets the part's spot balance calculator (as its spot vendor hands it).</summary>
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 낰.낰냰();
+
         /// <summary>An open order of the exchange ("buy-limit", "submitted"...) as the core's order.</summary>
-        private MessageOpenOrder CreateOrder(JToken item)
+        private MessageOpenOrder CreateOrder(JToken item) => CreateOrder(new MessageOpenOrder((string)item["symbol"]), item);
+
+        private static T CreateOrder<T>(T order, JToken item) where T : MessageOpenOrder
         {
             var type = item["type"].ToObject<HuobiSpotOrderType>();
             var state = item["state"].ToObject<HuobiSpotOrderState>();
             var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
             var filled = double.Parse((string)item["filled-amount"] ?? "0", CultureInfo.InvariantCulture);
-            return new MessageOpenOrder((string)item["symbol"])
-            {
-                OrderId = (string)item["id"],
-                AccountId = (string)item["account-id"],
-                OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market,
-                Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell,
-                Price = isLimit ? double.Parse((string)item["price"], CultureInfo.InvariantCulture) : double.NaN,
-                TotalQuantity = double.Parse((string)item["amount"], CultureInfo.InvariantCulture),
-                FilledQuantity = filled,
-                Status = state == HuobiSpotOrderState.PartialFilled ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
-                OriginalStatus = (string)item["state"],
-                TimeInForce = TimeInForce.GTC,
-                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime
-            };
+            order.OrderId = (string)item["id"];
+            order.AccountId = (string)item["account-id"];
+            order.OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market;
+            order.Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell;
+            order.Price = isLimit ? double.Parse((string)item["price"], CultureInfo.InvariantCulture) : double.NaN;
+            order.TotalQuantity = double.Parse((string)item["amount"], CultureInfo.InvariantCulture);
+            order.FilledQuantity = filled;
+            order.Status = state == HuobiSpotOrderState.PartialFilled ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
+            order.OriginalStatus = (string)item["state"];
+            order.TimeInForce = TimeInForce.GTC;
+            order.LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime;
+            return order;
         }
     }
 

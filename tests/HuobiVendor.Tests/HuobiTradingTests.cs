@@ -58,7 +58,7 @@ public sealed partial class HuobiVendorTests
             fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 99.5, 1);
             Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(Order("BTC-USDT", Side.Buy, OrderType.Market, 5)).Status);
             var position = vendor.GetPositions(CancellationToken.None).Single();
-            Assert.Equal(("BTC-USDT", "{냉}", Side.Buy, 5d, 99.5), (position.SymbolId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
+            Assert.Equal(("BTC-USDT", "BTC-USDTLONG_Cross", "{냉}", Side.Buy, 5d, 99.5), (position.SymbolId, position.PositionId, position.AccountId, position.Side, position.Quantity, position.OpenPrice));
 
             // Closed at 100.5: the profit (1 USDT on 5 contracts of 0.001 BTC) is booked into the margin account.
             fixture.Server.AddTrade("BTC-USDT", DateTime.UtcNow, 100.5, 1);
@@ -209,6 +209,77 @@ public sealed partial class HuobiVendorTests
             foreach (var position in vendor.GetPositions(CancellationToken.None))
                 vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None });
             vendor.Disconnect();
+        }
+    }
+}
+
+public sealed partial class HuobiVendorTests
+{
+    // Job: the spot order entry's balance calculator (the part's 낰냰, the listed order type's factory: the vendor): a
+    // buy spends the quote balance; 50 % of 1000 USDT at 100 buys 5 BTC, a total of 500 USDT.
+    [Fact]
+    public void SpotBalanceCalculator_BuysTheBalanceShareOfTheQuoteCurrency()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        fixture.Server.SetBalance("usdt", 1000);
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol("btcusdt");
+            var account = Assert.IsAssignableFrom<CryptoAccount>(connection.BusinessObjects.Accounts.Single(a => a.Id != "{냉}"));
+            Assert.True(WaitFor(() => account.TryGetAssetBalances("USDT", out var usdt) && usdt.AvailableBalance == 1000));
+            var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit);
+            using var calculator = limit.BalanceCalculatorFactory.Invoke(symbol, account);
+            Assert.Equal("낰냰", calculator?.GetType().Name);
+
+            var form = new SettingItem[] { new SettingItemDouble("Quantity"), new SettingItemDouble("Total"), new SettingItemDouble("Balance percent") };
+            var order = new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = limit.Id, Price = 100, Quantity = 0.1 };
+            calculator.Populate(form, order);
+            form.GetItemByName("Balance percent").Value = 50d;
+            calculator.OnOrderSettingChanged("Balance percent", order);
+            Assert.Equal((5d, 500d), ((double)form.GetItemByName("Quantity").Value, (double)form.GetItemByName("Total").Value));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+}
+
+public sealed partial class HuobiVendorTests
+{
+    // Job: the coin-margined futures' orders and trades histories (their routes were never set) and the spot orders
+    // history (the spot connector had none), as the core's connection loads them.
+    [Fact]
+    public void FuturesHistories_AndSpotOrdersHistory_ReachTheCore()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        fixture.Server.SetMargin("futures", "BTC", 10);
+        fixture.Server.SetBalance("usdt", 1000);
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        try
+        {
+            fixture.Server.AddTrade("BTC240628", DateTime.UtcNow, 100, 1);
+            var future = connection.Vendor.PlaceOrder(Order("BTC240628", Side.Buy, OrderType.Market, 2));
+            var spot = connection.Vendor.PlaceOrder(Order("btcusdt", Side.Buy, OrderType.Limit, 1, 50));
+            Assert.Equal(TradingOperationResultStatus.Success, connection.Vendor.CancelOrder(new CancelOrderRequestParameters { OrderId = spot.OrderId, CancellationToken = CancellationToken.None }).Status);
+
+            var orders = connection.GetOrdersHistory(LastMinutes()).ToDictionary(o => o.Id);
+            Assert.Equal(("BTC240628", OrderStatus.Filled, 2d), (orders[future.OrderId].Symbol.Id, orders[future.OrderId].Status, orders[future.OrderId].TotalQuantity));
+            Assert.Equal(("btcusdt", OrderStatus.Cancelled, 50d), (orders[spot.OrderId].Symbol.Id, orders[spot.OrderId].Status, orders[spot.OrderId].Price));
+            var trade = connection.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddMinutes(-1), To = DateTime.UtcNow.AddMinutes(1) })
+                .Single(t => t.OrderId == future.OrderId);
+            Assert.Equal(("BTC240628", Side.Buy, 100d, 2d), (trade.Symbol.Id, trade.Side, trade.Price, trade.Quantity));
+        }
+        finally
+        {
+            foreach (var position in connection.Vendor.GetPositions(CancellationToken.None))
+                connection.Vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None });
+            connection.Disconnect();
         }
     }
 }

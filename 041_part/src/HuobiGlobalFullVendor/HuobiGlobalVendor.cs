@@ -7,7 +7,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace HuobiGlobalFullVendor
 {
-   public class HuobiGlobalVendor : Vendor
+   public partial class HuobiGlobalVendor : Vendor
    {
       private Vendor _vendor;
 
@@ -478,6 +478,10 @@ namespace HuobiGlobalFullVendor
       public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
       {
          return _vendor?.ClosePosition(parameters);
+      }
+      protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account)
+      {
+         return (_vendor as IBalanceCalculatorFactory)?.CreateBalanceCalculator(symbol, account);
       }
 
       #endregion
