@@ -1,6 +1,7 @@
 // The replies of the beta fundamentals endpoints that NorbefenHttpClientExtensions wraps: a JSON array with one report
-// per symbol, each carrying results whose tables hold the report. The report builders that read the tables are left
-// out of this build (see ElraZo.csproj), so the tables carry no members here. ElraZo.9's financial and earnings
+// per symbol, each carrying results whose tables hold the report. The ratios' tables are the part's RatioTable; the
+// corporate actions' tables (stock splits and mergers, the names ElraZo.6 reads) carry what Missing/Reports.cs reads;
+// the other builders that read tables are left out of this build (see ElraZo.csproj), so their tables carry no members. ElraZo.9's financial and earnings
 // builders (낗, 냕; nothing in this build calls them) read another shape: statement and earning entries on the result,
 // each holding EarningReports values with plain figures and a Ratios table; those members are below, written from
 // their reads. The JSON names of that shape are not in the repository, so the members carry their C# names.
@@ -84,6 +85,31 @@ namespace ElraZo.RestApi.Models.Fundamentals
     public sealed class PriceStatisticsTables { }
     public sealed class DividendsTables { }
     public sealed class CompanyProfileTable { }
-    public sealed class CorporateActionInformationTable { }
+    /// <summary>The corporate actions reply's tables: the share class's stock splits (by ex-date) and a merger or acquisition.</summary>
+    public sealed class CorporateActionInformationTable
+    {
+        [JsonPropertyName("stock_splits")] public Dictionary<string, StockSplit> StockSplits { get; set; }
+        [JsonPropertyName("mergers_and_acquisitions")] public MergersAndAcquisitions MergersAndAcquisitions { get; set; }
+    }
+
+    public sealed class StockSplit
+    {
+        [JsonPropertyName("share_class_id")] public string ShareClassId { get; set; }
+        [JsonPropertyName("ex_date")] public string ExDate { get; set; }
+        [JsonPropertyName("adjustment_factor")] public double AdjustmentFactor { get; set; }
+        [JsonPropertyName("split_from")] public double SplitFrom { get; set; }
+        [JsonPropertyName("split_to")] public double SplitTo { get; set; }
+        [JsonPropertyName("split_type")] public string SplitType { get; set; }
+    }
+
+    public sealed class MergersAndAcquisitions
+    {
+        [JsonPropertyName("acquired_company_id")] public string AcquiredCompanyId { get; set; }
+        [JsonPropertyName("parent_company_id")] public string ParentCompanyId { get; set; }
+        [JsonPropertyName("cash_amount")] public double CashAmount { get; set; }
+        [JsonPropertyName("currency_id")] public string CurrencyId { get; set; }
+        [JsonPropertyName("effective_date")] public string EffectiveDate { get; set; }
+        [JsonPropertyName("notes")] public string Notes { get; set; }
+    }
     public sealed class FinancialInformationTable { }
 }

@@ -4,11 +4,16 @@
 // names the account builders call, the rows their models give, and the 21 builders GenerateReport names that stand
 // nowhere. Those whose name and the part's REST calls tell the work are written: symbol look-up, book quote, option
 // expirations, chain and strikes, market calendar, time and sales (one-minute) and ticks over the connection's
-// intraday window, and the corporate calendar (fundamentals, rows as ElraZo.13's calendar closure builds them). The
-// others (production type, status, historical pricing/price, corporate fundamentals and events, the Ids and Changes
-// reports) call nothing the part has; they refuse with NotSupportedException.
+// intraday window, historical pricing (daily bars) and price (daily closes) of the past year, and from the
+// fundamentals the corporate calendar (rows as ElraZo.13's calendar closure builds them), fundamentals (valuation
+// ratios), events (corporate actions: stock splits, mergers) and the Ids reports of the three (the ids each reply gives
+// the symbol). The others call nothing the part has and refuse with NotSupportedException: production type and status
+// (no call of the part answers either) and the three Changes reports (the part's fundamentals calls answer the current
+// tables only, no changes).
 using ElraZo.RestApi.Models.Account.GainLoss;
 using ElraZo.RestApi.Models.Account.History;
+using ElraZo.RestApi.Models.Fundamentals;
+using ElraZo.RestApi.Models.MarketData.History.HistoricalQuotes;
 using TradingPlatform.BusinessLayer;
 using ClosedPosition = ElraZo.RestApi.Models.Account.GainLoss.ClosedPosition;
 using Order = ElraZo.RestApi.Models.Account.Orders.Order;
@@ -124,19 +129,67 @@ namespace ElraZo
             ("Estimated date for next event", ComparingType.String), ("Event", ComparingType.String), ("Fiscal year", ComparingType.Int),
             ("Event status", ComparingType.String), ("Time zone", ComparingType.String));
 
+        /// <summary>The symbol's daily bars of the past year (the part's daily history call).</summary>
+        private Report HistoricalReport(ReportRequestParameters x, Func<Day, object[]> row, params (string Name, ComparingType Type)[] columns) => SymbolReport(x,
+            s => _httpClient.GetHistoricalQuotes(s.Id, GetPeriod(Period.DAY1), DateTime.UtcNow.Date.AddYears(-1), DateTime.UtcNow.Date, x.CancellationToken)?.History?.Day?
+                .Select(row), columns);
+
+        private Report GetHistoricalPricingReport(ReportRequestParameters x) => HistoricalReport(x,
+            d => [d.Date, d.Open, d.High, d.Low, d.Close, d.Volume],
+            ("Date", ComparingType.DateTime), ("Open", ComparingType.Double), ("High", ComparingType.Double), ("Low", ComparingType.Double),
+            ("Close", ComparingType.Double), ("Volume", ComparingType.Double));
+
+        /// <summary>The symbol's closing price of each day.</summary>
+        private Report GetHistoricalPriceReport(ReportRequestParameters x) => HistoricalReport(x,
+            d => [d.Date, d.Close],
+            ("Date", ComparingType.DateTime), (Resources.Price, ComparingType.Double));
+
+        /// <summary>The valuation ratios of each result of the fundamentals ratios reply.</summary>
+        private Report GetCorporateFundamentalsReport(ReportRequestParameters x) => SymbolReport(x,
+            s => _httpClient.GetRatios([s.Id], x.CancellationToken)?.SelectMany(r => r.Results ?? [])
+                .Where(r => r.Tables?.ValuationRatios != null)
+                .Select(r => (r, v: r.Tables.ValuationRatios))
+                .Select(z => new object[]
+                {
+                    z.r.Type, z.r.Id, z.v.share_class_id, z.v.as_of_date, (double)z.v.p_e_ratio, (double)z.v.forward_p_e_ratio, (double)z.v.p_b_ratio,
+                    (double)z.v.p_s_ratio, (double)z.v.p_c_f_ratio, (double)z.v.dividend_yield, (double)z.v.earning_yield, (double)z.v.payout_ratio,
+                    (double)z.v.book_value_per_share, (double)z.v.sales_per_share
+                }),
+            (Resources.Type, ComparingType.String), (Resources.Id, ComparingType.String), ("Share class id", ComparingType.String),
+            ("As of date", ComparingType.String), ("P/E ratio", ComparingType.Double), ("Forward P/E ratio", ComparingType.Double),
+            ("P/B ratio", ComparingType.Double), ("P/S ratio", ComparingType.Double), ("P/CF ratio", ComparingType.Double),
+            ("Dividend yield", ComparingType.Double), ("Earning yield", ComparingType.Double), ("Payout ratio", ComparingType.Double),
+            ("Book value per share", ComparingType.Double), ("Sales per share", ComparingType.Double));
+
+        /// <summary>The corporate actions of each result: its stock splits, then its merger or acquisition.</summary>
+        private Report GetCorporateEventsReport(ReportRequestParameters x) => SymbolReport(x,
+            s => _httpClient.GetCorporateActions([s.Id], x.CancellationToken)?.SelectMany(r => r.Results ?? [])
+                .Where(r => r.Tables != null)
+                .SelectMany(r => (r.Tables.StockSplits?.Values ?? Enumerable.Empty<StockSplit>())
+                    .Select(p => new object[] { "stock_splits", p.ShareClassId, p.ExDate, p.SplitFrom, p.SplitTo, p.AdjustmentFactor, null, null, null, p.SplitType })
+                    .Concat(r.Tables.MergersAndAcquisitions is { } m
+                        ? [new object[] { "mergers_and_acquisitions", m.AcquiredCompanyId, m.EffectiveDate, null, null, null, m.ParentCompanyId, m.CashAmount, m.CurrencyId, m.Notes }]
+                        : [])),
+            (Resources.Type, ComparingType.String), (Resources.Id, ComparingType.String), ("Date", ComparingType.String),
+            ("Split from", ComparingType.Double), ("Split to", ComparingType.Double), ("Adjustment factor", ComparingType.Double),
+            ("Parent company id", ComparingType.String), ("Cash amount", ComparingType.Double), ("Currency", ComparingType.String),
+            ("Description", ComparingType.String));
+
+        /// <summary>The ids the fundamentals reply gives the symbol: the type and id of each result.</summary>
+        private static Report IdsReport<T>(ReportRequestParameters x, Func<Symbol, FundamentalReportRootObject<T>[]> reply) => SymbolReport(x,
+            s => reply(s)?.SelectMany(r => (r.Results ?? []).Select(z => new object[] { r.Request, z.Type, z.Id })),
+            (Resources.Symbol, ComparingType.String), (Resources.Type, ComparingType.String), (Resources.Id, ComparingType.String));
+
+        private Report GetCorporateCalendarIdsReport(ReportRequestParameters x) => IdsReport(x, s => _httpClient.GetCorporateCalendars([s.Id], x.CancellationToken));
+        private Report GetCorporateFundamentalsIdReport(ReportRequestParameters x) => IdsReport(x, s => _httpClient.GetRatios([s.Id], x.CancellationToken));
+        private Report GetCorporateEventsIdsReport(ReportRequestParameters x) => IdsReport(x, s => _httpClient.GetCorporateActions([s.Id], x.CancellationToken));
+
         private static Report Absent(string name) => throw new NotSupportedException("{" + name + "}: this report's builder is not in this build");
 
         private Report GetProductionTypeReport(ReportRequestParameters x) => Absent(nameof(GetProductionTypeReport));
         private Report GetStatusReport(ReportRequestParameters x) => Absent(nameof(GetStatusReport));
-        private Report GetHistoricalPricingReport(ReportRequestParameters x) => Absent(nameof(GetHistoricalPricingReport));
-        private Report GetHistoricalPriceReport(ReportRequestParameters x) => Absent(nameof(GetHistoricalPriceReport));
-        private Report GetCorporateFundamentalsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateFundamentalsReport));
-        private Report GetCorporateEventsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateEventsReport));
-        private Report GetCorporateCalendarIdsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateCalendarIdsReport));
         private Report GetCorporateCalendarChangesReport(ReportRequestParameters x) => Absent(nameof(GetCorporateCalendarChangesReport));
-        private Report GetCorporateFundamentalsIdReport(ReportRequestParameters x) => Absent(nameof(GetCorporateFundamentalsIdReport));
         private Report GetCorporateFundamentalsChangesReport(ReportRequestParameters x) => Absent(nameof(GetCorporateFundamentalsChangesReport));
-        private Report GetCorporateEventsIdsReport(ReportRequestParameters x) => Absent(nameof(GetCorporateEventsIdsReport));
         private Report GetCorporateEventsChangesReport(ReportRequestParameters x) => Absent(nameof(GetCorporateEventsChangesReport));
     }
 }

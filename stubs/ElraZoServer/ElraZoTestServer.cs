@@ -5,7 +5,8 @@
 // subscribed to the symbol and that event type.
 // Requests carry "Authorization: Bearer <token>"; another token is answered 401 with a JSON fault. The server keeps
 // securities, option contracts, trades (from which quotes, time and sales, and bars are computed), accounts with cash,
-// orders and positions, account history and closed positions (gain/loss), and companies' calendar events (fundamentals);
+// orders and positions, account history and closed positions (gain/loss), and the fundamentals of symbols: their
+// companies' calendar events, their share classes' valuation ratios and corporate actions (stock splits, a merger);
 // the market calendar has weekdays open. A market order fills at the symbol's last trade price; a limit order
 // fills at once where it crosses the last price, else stays open until cancelled. Lists of one are sent as bare
 // objects and empty sections as "null", as the brokerage does. Times of time-and-sales requests are exchange time
@@ -42,6 +43,8 @@ public sealed class ElraZoTestServer : LocalServer
     private readonly Dictionary<string, (double Bid, double BidSize, double Ask, double AskSize, DateTime Time)> quotes = new();
     private readonly Dictionary<string, AccountState> accounts = new();
     private readonly Dictionary<string, List<JsonObject>> corporateEvents = new();
+    private readonly Dictionary<string, (string ShareClassId, JsonObject Ratios)> valuationRatios = new();
+    private readonly Dictionary<string, (string ShareClassId, JsonObject Splits, JsonObject Merger)> corporateActions = new();
     private int nextOrderId = 1000;
     private int nextPositionId = 1;
     private int nextSession = 1;
@@ -184,6 +187,52 @@ public sealed class ElraZoTestServer : LocalServer
                 ["event_fiscal_year"] = fiscalYear, ["event_status"] = status, ["time_zone"] = "America/New_York"
             });
         }
+    }
+
+    /// <summary>The valuation ratios of the symbol's share class (the fundamentals ratios reply).</summary>
+    public void SetValuationRatios(string symbol, string shareClassId, DateTime asOf, double peRatio, double pbRatio, double dividendYield)
+    {
+        lock (sync)
+            valuationRatios[symbol] = (shareClassId, new JsonObject
+            {
+                ["share_class_id"] = shareClassId, ["as_of_date"] = asOf.ToString("yyyy-MM-dd"), ["p_e_ratio"] = peRatio, ["p_b_ratio"] = pbRatio,
+                ["dividend_yield"] = dividendYield
+            });
+    }
+
+    /// <summary>A stock split of the symbol's share class (the fundamentals corporate actions reply, keyed by ex-date).</summary>
+    public void AddStockSplit(string symbol, string shareClassId, DateTime exDate, double splitFrom, double splitTo)
+    {
+        lock (sync)
+        {
+            var actions = CorporateActions(symbol, shareClassId);
+            actions.Splits[exDate.ToString("yyyy-MM-dd")] = new JsonObject
+            {
+                ["share_class_id"] = shareClassId, ["ex_date"] = exDate.ToString("yyyy-MM-dd"), ["adjustment_factor"] = splitFrom / splitTo,
+                ["split_from"] = splitFrom, ["split_to"] = splitTo, ["split_type"] = "S"
+            };
+        }
+    }
+
+    /// <summary>The merger or acquisition of the symbol's company (the fundamentals corporate actions reply).</summary>
+    public void SetMerger(string symbol, string shareClassId, string acquiredCompanyId, string parentCompanyId, double cashAmount, DateTime effective, string notes)
+    {
+        lock (sync)
+            corporateActions[symbol] = CorporateActions(symbol, shareClassId) with
+            {
+                Merger = new JsonObject
+                {
+                    ["acquired_company_id"] = acquiredCompanyId, ["parent_company_id"] = parentCompanyId, ["cash_amount"] = cashAmount,
+                    ["currency_id"] = "USD", ["effective_date"] = effective.ToString("yyyy-MM-dd"), ["notes"] = notes
+                }
+            };
+    }
+
+    private (string ShareClassId, JsonObject Splits, JsonObject Merger) CorporateActions(string symbol, string shareClassId)
+    {
+        if (!corporateActions.TryGetValue(symbol, out var actions))
+            corporateActions[symbol] = actions = (shareClassId, new JsonObject(), null);
+        return actions;
     }
 
     public double Cash(string account)
@@ -331,7 +380,17 @@ public sealed class ElraZoTestServer : LocalServer
                     case ("GET", ["v1", "markets", "calendar"]):
                         return Calendar(q);
                     case ("GET", ["beta", "markets", "fundamentals", "calendars"]):
-                        return CorporateCalendars(q);
+                        return Fundamentals(q, symbol => corporateEvents.TryGetValue(symbol, out var events)
+                            ? ("Company", (string)events[0]["company_id"], new JsonObject { ["corporate_calendars"] = new JsonArray(events.Select(e => e.DeepClone()).ToArray()) })
+                            : null);
+                    case ("GET", ["beta", "markets", "fundamentals", "ratios"]):
+                        return Fundamentals(q, symbol => valuationRatios.TryGetValue(symbol, out var ratios)
+                            ? ("Stock", ratios.ShareClassId, new JsonObject { ["valuation_ratios"] = ratios.Ratios.DeepClone() })
+                            : null);
+                    case ("GET", ["beta", "markets", "fundamentals", "corporate_actions"]):
+                        return Fundamentals(q, symbol => corporateActions.TryGetValue(symbol, out var actions)
+                            ? ("Stock", actions.ShareClassId, new JsonObject { ["stock_splits"] = actions.Splits.DeepClone(), ["mergers_and_acquisitions"] = actions.Merger?.DeepClone() })
+                            : null);
                     case ("GET", ["v1", "markets", "lookup"]):
                         return Lookup(q);
                     case ("GET", ["v1", "markets", "quotes"]):
@@ -572,17 +631,17 @@ public sealed class ElraZoTestServer : LocalServer
         return Ok(new JsonObject { ["calendar"] = new JsonObject { ["month"] = first.Month, ["year"] = first.Year, ["days"] = new JsonObject { ["day"] = List(days) } } });
     }
 
-    /// <summary>The fundamentals reply: per symbol asked, its company's calendar events.</summary>
-    private HttpResponseData CorporateCalendars(IReadOnlyDictionary<string, string> q)
+    /// <summary>A fundamentals reply: per symbol asked, its result (type, id and tables) where the server holds one.</summary>
+    private static HttpResponseData Fundamentals(IReadOnlyDictionary<string, string> q, Func<string, (string Type, string Id, JsonObject Tables)?> result)
     {
         var reply = new JsonArray();
         foreach (var symbol in q["symbols"].Split(','))
             reply.Add(new JsonObject
             {
                 ["request"] = symbol, ["type"] = "Symbol",
-                ["results"] = new JsonArray(corporateEvents.TryGetValue(symbol, out var events)
-                    ? new JsonNode[] { new JsonObject { ["type"] = "Company", ["id"] = (string)events[0]["company_id"], ["tables"] = new JsonObject { ["corporate_calendars"] = new JsonArray(events.Select(e => e.DeepClone()).ToArray()) } } }
-                    : Array.Empty<JsonNode>())
+                ["results"] = result(symbol) is { } r
+                    ? new JsonArray(new JsonObject { ["type"] = r.Type, ["id"] = r.Id, ["tables"] = r.Tables })
+                    : new JsonArray()
             });
         return new HttpResponseData(200, reply.ToJsonString());
     }

@@ -79,6 +79,49 @@ public sealed class ElraZoReportTests
     }
 
     [Fact]
+    public void HistoricalPricingAndPriceReportsListTheSymbolsDailyBarsAndCloses()
+    {
+        // the daily history of the past year: full bars, then the closes alone
+        var day = ElraZoFixture.HistoryStart.Date;
+        var bar = Row(Run(ReportTypeId.HistoricalPricingReport, (Resources.Symbol, fixture.Symbol("AAPL"))), "Date", day);
+        Assert.Equal(new object[] { day, 170.10, 170.50, 169.90, 169.90, 180d }, bar);
+        var close = Row(Run(ReportTypeId.HistoricalPriceReport, (Resources.Symbol, fixture.Symbol("AAPL"))), "Date", day);
+        Assert.Equal(new object[] { day, 169.90 }, close);
+    }
+
+    [Fact]
+    public void CorporateFundamentalsAndEventsReportsReadTheRatiosAndCorporateActions()
+    {
+        // fundamentals: the valuation ratios of the share class; events: its stock splits and merger
+        fixture.Server.SetValuationRatios("MSFT", "0P000003MH", new DateTime(2026, 11, 30), 35.5, 11.25, 0.75);
+        fixture.Server.AddStockSplit("MSFT", "0P000003MH", new DateTime(2003, 2, 18), 2, 1);
+        fixture.Server.SetMerger("MSFT", "0P000003MH", "0C00000ADA", "0C000008GZ", 68_700_000_000, new DateTime(2023, 10, 13), "Activision Blizzard");
+        var msft = (Resources.Symbol, (object)fixture.Symbol("MSFT"));
+
+        var ratios = Assert.Single(Run(ReportTypeId.CorporateFundamentalsReport, msft).Rows).Values;
+        Assert.Equal(("0P000003MH", "2026-11-30", 35.5, 11.25, 0.75), (ratios[2], ratios[3], ratios[4], ratios[6], ratios[9]));
+
+        var events = Run(ReportTypeId.CorporateEventsReport, msft);
+        var split = Row(events, Resources.Type, "stock_splits");
+        Assert.Equal(("2003-02-18", 2d, 1d, 2d), (split[2], split[3], split[4], split[5]));
+        var merger = Row(events, Resources.Type, "mergers_and_acquisitions");
+        Assert.Equal(("0C00000ADA", "0C000008GZ", 68_700_000_000d, "Activision Blizzard"), (merger[1], merger[6], merger[7], merger[9]));
+    }
+
+    [Fact]
+    public void IdsReportsListTheIdsEachFundamentalsReplyGivesTheSymbol()
+    {
+        // the calendar's company id, the ratios' and the corporate actions' share class id
+        fixture.Server.AddCorporateEvent("AAPL", "0C00000ADA", new DateTime(2026, 1, 29), 1, "Earnings release", 2026, "Confirmed");
+        fixture.Server.SetValuationRatios("AAPL", "0P000000GY", new DateTime(2026, 11, 30), 30, 45, 0.5);
+        fixture.Server.AddStockSplit("AAPL", "0P000000GY", new DateTime(2020, 8, 31), 4, 1);
+        var aapl = (Resources.Symbol, (object)fixture.Symbol("AAPL"));
+        Assert.Equal(new object[] { "AAPL", "Company", "0C00000ADA" }, Assert.Single(Run(ReportTypeId.CorporateCalendarIds, aapl).Rows).Values);
+        Assert.Equal(new object[] { "AAPL", "Stock", "0P000000GY" }, Assert.Single(Run(ReportTypeId.CorporateFundamentalsId, aapl).Rows).Values);
+        Assert.Equal(new object[] { "AAPL", "Stock", "0P000000GY" }, Assert.Single(Run(ReportTypeId.CorporateEventsIds, aapl).Rows).Values);
+    }
+
+    [Fact]
     public void ReportWithoutItsBuilderRefuses_RefusedRequestPassesTheServersFaultOn()
     {
         // error paths: a listed report without its builder refuses; a request the server refuses fails with its fault text
