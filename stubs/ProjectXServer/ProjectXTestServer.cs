@@ -5,11 +5,18 @@
 //        /api/Account/search, /api/contract/search {searchText} (name or description holds it),
 //        /api/contract/searchById {name: id}, /api/History/retrieveBars {contractId, unit, unitNumber, startTime,
 //        endTime, limit} (held bars of that unit in [start, end), newest first, at most limit),
-//        /api/Position/searchOpen and /api/Order/searchOpen {accountId}, /api/Trade/search, /api/Order/search.
+//        /api/Position/searchOpen and /api/Order/searchOpen {accountId}, /api/Order/search and /api/Trade/search
+//        {accountId, startTimestamp, endTimestamp} (the kept orders and fills of the account created in the range),
+//        /api/Order/place {accountId, contractId, type, side (0 buy, 1 sell), size, limitPrice, stopPrice} -> {orderId}
+//        (a market order fills at once at the last published ask/bid and is refused with no quote; a limit or stop order
+//        rests and fills when a published quote reaches it), /api/Order/modify {accountId, orderId, size, limitPrice,
+//        stopPrice}, /api/Order/cancel {accountId, orderId} (an order that is no longer open is refused).
 //   Body field names are read regardless of case. Every request but the login needs "Authorization: Bearer {token}" (errorCode 401 otherwise).
 //   SignalR hubs (JSON via Newtonsoft): /hubs/market (Subscribe/UnsubscribeContractQuotes|Trades|MarketDepth(id);
-//   PublishQuote sends GatewayQuote(contractId, data) to the subscribed connections) and /hubs/user
-//   (SubscribeAccounts, Subscribe/Unsubscribe Orders|Positions|Trades(accountId)); both need ?access_token={token}.
+//   PublishQuote sends GatewayQuote(contractId, data), PublishTrade GatewayTrade(contractId, [trade]) and PublishDepth
+//   GatewayDepth(contractId, [entries]) to the subscribed connections; each fill also prints a trade) and /hubs/user
+//   (SubscribeAccounts, Subscribe/Unsubscribe Orders|Positions|Trades(accountId); an order's changes go out as
+//   GatewayUserOrder and its fills as GatewayUserTrade {action, data}); both need ?access_token={token}.
 using System.Collections.Concurrent;
 using System.Net;
 using Microsoft.AspNetCore.Builder;
@@ -36,8 +43,14 @@ public sealed class ProjectXTestServer : IDisposable
     private readonly List<Contract> contracts = new();
     private readonly ConcurrentDictionary<string, List<Bar>> bars = new();
     private readonly List<JObject> positions = new();
+    private readonly List<JObject> orders = new();
+    private readonly List<JObject> trades = new();
+    private readonly ConcurrentDictionary<string, (decimal Bid, decimal Ask)> lastQuotes = new();
+    private long nextOrderId = 1000, nextTradeId = 5000;
     internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> QuoteSubscribers = new();
-    internal readonly ConcurrentDictionary<string, byte> UserSubscriptions = new();
+    internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> TradeSubscribers = new();
+    internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> DepthSubscribers = new();
+    internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> UserSubscriptions = new();
 
     public ProjectXTestServer(string user, string password)
     {
@@ -92,11 +105,25 @@ public sealed class ProjectXTestServer : IDisposable
 
     public bool IsQuoteSubscribed(string contractId) => QuoteSubscribers.TryGetValue(contractId, out var c) && !c.IsEmpty;
 
-    public bool IsUserSubscribed(string subscription) => UserSubscriptions.ContainsKey(subscription);
+    public bool IsTradeSubscribed(string contractId) => TradeSubscribers.TryGetValue(contractId, out var c) && !c.IsEmpty;
 
-    /// <summary>Sends GatewayQuote to the connections subscribed to the contract's quotes; returns how many.</summary>
+    public bool IsDepthSubscribed(string contractId) => DepthSubscribers.TryGetValue(contractId, out var c) && !c.IsEmpty;
+
+    public bool IsUserSubscribed(string subscription) => UserSubscriptions.TryGetValue(subscription, out var c) && !c.IsEmpty;
+
+    /// <summary>The account's orders that are still open, as the gateway keeps them.</summary>
+    public IReadOnlyList<JObject> OpenOrders(int accountId) => Locked(orders, l => l.Where(o => (int)o["accountId"] == accountId && (int)o["status"] == Open).Select(o => (JObject)o.DeepClone()).ToList());
+
+    /// <summary>
+    /// Sends GatewayQuote to the connections subscribed to the contract's quotes (returns how many); the bid and ask
+    /// are kept as the prices market orders fill at, and resting orders they reach fill.
+    /// </summary>
     public int PublishQuote(string contractId, decimal bid, decimal ask, decimal last)
     {
+        lastQuotes[contractId] = (bid, ask);
+        foreach (var order in Locked(orders, l => l.Where(o => (string)o["contractId"] == contractId && (int)o["status"] == Open).ToList()))
+            if (FillPrice(order, bid, ask) is { } price)
+                Fill(order, price);
         if (!QuoteSubscribers.TryGetValue(contractId, out var connections) || connections.IsEmpty)
             return 0;
         var contract = contracts.First(c => c.Id == contractId);
@@ -110,6 +137,140 @@ public sealed class ProjectXTestServer : IDisposable
         hub.Clients.Clients(connections.Keys.ToList()).SendAsync("GatewayQuote", contractId, data).GetAwaiter().GetResult();
         return connections.Count;
     }
+
+    /// <summary>Sends GatewayTrade (one print; type 0 buy, 1 sell) to the connections subscribed to the contract's trades.</summary>
+    public void PublishTrade(string contractId, decimal price, decimal volume, int type)
+        => Send(TradeSubscribers, contractId, "GatewayTrade", new JArray(new JObject
+        {
+            ["symbolId"] = contractId, ["price"] = price, ["volume"] = volume, ["type"] = type, ["timestamp"] = DateTimeOffset.UtcNow
+        }));
+
+    /// <summary>
+    /// Sends GatewayDepth to the connections subscribed to the contract's depth: one entry a level (type 1 ask, 2 bid,
+    /// 3 best ask, 4 best bid, 6 reset; volume 0 removes the level).
+    /// </summary>
+    public void PublishDepth(string contractId, params (int Type, decimal Price, decimal Volume)[] levels)
+        => Send(DepthSubscribers, contractId, "GatewayDepth", new JArray(levels.Select(l => new JObject
+        {
+            ["timestamp"] = DateTimeOffset.UtcNow, ["type"] = l.Type, ["price"] = l.Price, ["volume"] = l.Volume, ["currentVolume"] = (int)l.Volume
+        })));
+
+    private void Send(ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> subscribers, string key, string method, JArray data)
+    {
+        if (subscribers.TryGetValue(key, out var connections) && !connections.IsEmpty)
+            app.Services.GetRequiredService<IHubContext<MarketHub>>().Clients.Clients(connections.Keys.ToList()).SendAsync(method, key, data).GetAwaiter().GetResult();
+    }
+
+    private void SendUser(string subscription, string method, int action, JObject data)
+    {
+        if (UserSubscriptions.TryGetValue(subscription, out var connections) && !connections.IsEmpty)
+            app.Services.GetRequiredService<IHubContext<UserHub>>().Clients.Clients(connections.Keys.ToList()).SendAsync(method, new JObject { ["action"] = action, ["data"] = data.DeepClone() }).GetAwaiter().GetResult();
+    }
+
+    // Order states and types as the gateway numbers them.
+    private const int Open = 1, Filled = 2, Cancelled = 3, Limit = 1, Market = 2, Stop = 4;
+
+    private JObject PlaceOrder(JObject request)
+    {
+        var contractId = (string)Field(request, "contractId");
+        var type = (int?)Field(request, "type") ?? 0;
+        var side = (int?)Field(request, "side") ?? 0;
+        var size = (int?)Field(request, "size") ?? 0;
+        if (Locked(contracts, l => l.All(c => c.Id != contractId)))
+            return Error(1, "Contract not found");
+        if (size <= 0 || type is not (Limit or Market or Stop))
+            return Error(2, "Invalid order");
+        if ((type == Limit && Field(request, "limitPrice") is null) || (type == Stop && Field(request, "stopPrice") is null))
+            return Error(2, "Invalid order price");
+        if (type == Market && !lastQuotes.ContainsKey(contractId))
+            return Error(2, "No market for " + contractId);
+        var now = DateTimeOffset.UtcNow;
+        var order = new JObject
+        {
+            ["id"] = Interlocked.Increment(ref nextOrderId), ["accountId"] = (int)Field(request, "accountId"), ["contractId"] = contractId,
+            ["creationTimestamp"] = now, ["updateTimestamp"] = now, ["status"] = Open, ["type"] = type, ["side"] = side, ["size"] = size,
+            ["limitPrice"] = Field(request, "limitPrice"), ["stopPrice"] = Field(request, "stopPrice"), ["fillVolume"] = 0
+        };
+        lock (orders)
+            orders.Add(order);
+        SendUser("orders:" + order["accountId"], "GatewayUserOrder", 0, order);
+        if (lastQuotes.TryGetValue(contractId, out var quote) && FillPrice(order, quote.Bid, quote.Ask) is { } price)
+            Fill(order, price);
+        return Ok(new JObject { ["orderId"] = order["id"] });
+    }
+
+    private JObject ChangeOrder(JObject request, bool cancel)
+    {
+        var order = Locked(orders, l => l.FirstOrDefault(o => (long)o["id"] == (long?)Field(request, "orderId") && (int)o["accountId"] == (int?)Field(request, "accountId")));
+        if (order == null)
+            return Error(1, "Order not found");
+        lock (order)
+        {
+            if ((int)order["status"] != Open)
+                return Error(2, "Order is not open");
+            if (cancel)
+                order["status"] = Cancelled;
+            foreach (var name in new[] { "size", "limitPrice", "stopPrice" })
+                if (!cancel && Field(request, name) is { Type: not JTokenType.Null } value)
+                    order[name] = value;
+            order["updateTimestamp"] = DateTimeOffset.UtcNow;
+        }
+        SendUser("orders:" + order["accountId"], "GatewayUserOrder", 1, order);
+        if (!cancel && lastQuotes.TryGetValue((string)order["contractId"], out var quote) && FillPrice(order, quote.Bid, quote.Ask) is { } price)
+            Fill(order, price);
+        return Ok(new JObject());
+    }
+
+    /// <summary>The price an open order fills at against a bid and ask: a buy at the ask, a sell at the bid, once a limit or stop is reached.</summary>
+    private static decimal? FillPrice(JObject order, decimal bid, decimal ask)
+    {
+        var buy = (int)order["side"] == 0;
+        var price = buy ? ask : bid;
+        var reached = (int)order["type"] switch
+        {
+            Market => true,
+            Limit => buy ? price <= (decimal)order["limitPrice"] : price >= (decimal)order["limitPrice"],
+            Stop => buy ? price >= (decimal)order["stopPrice"] : price <= (decimal)order["stopPrice"],
+            _ => false
+        };
+        return reached ? price : null;
+    }
+
+    /// <summary>Fills the whole order: the fill is kept as a trade, goes to the account's trade and order subscribers and prints on the market.</summary>
+    private void Fill(JObject order, decimal price)
+    {
+        lock (order)
+        {
+            if ((int)order["status"] != Open)
+                return;
+            order["status"] = Filled;
+            order["fillVolume"] = order["size"];
+            order["updateTimestamp"] = DateTimeOffset.UtcNow;
+        }
+        var trade = new JObject
+        {
+            ["id"] = Interlocked.Increment(ref nextTradeId), ["accountId"] = order["accountId"], ["contractId"] = order["contractId"],
+            ["creationTimestamp"] = DateTime.UtcNow, ["price"] = price, ["profitAndLoss"] = null, ["fees"] = 0, ["side"] = order["side"],
+            ["size"] = order["size"], ["voided"] = false, ["orderId"] = order["id"]
+        };
+        lock (trades)
+            trades.Add(trade);
+        SendUser("trades:" + order["accountId"], "GatewayUserTrade", 0, trade);
+        SendUser("orders:" + order["accountId"], "GatewayUserOrder", 1, order);
+        PublishTrade((string)order["contractId"], price, (decimal)order["size"], (int)order["side"]);
+    }
+
+    /// <summary>The kept orders or trades of the request's account created in its [startTimestamp, endTimestamp] range.</summary>
+    private static JArray Search(List<JObject> list, JObject request)
+    {
+        var start = (DateTime?)Field(request, "startTimestamp") ?? DateTime.MinValue;
+        var end = (DateTime?)Field(request, "endTimestamp") ?? DateTime.MaxValue;
+        return new JArray(Locked(list, l => l.Where(item => (int)item["accountId"] == (int?)Field(request, "accountId")
+            && ((DateTime)item["creationTimestamp"]).ToUniversalTime() is var time && time >= start.ToUniversalTime() && time <= end.ToUniversalTime())
+            .Select(item => item.DeepClone()).ToList()));
+    }
+
+    private static JToken Field(JObject request, string name) => request.GetValue(name, StringComparison.OrdinalIgnoreCase);
 
     private async Task Rest(HttpContext context, string group, string action)
     {
@@ -137,8 +298,12 @@ public sealed class ProjectXTestServer : IDisposable
                     : Error(1, "Contract not found"),
                 "history/retrievebars" => Ok(new JObject { ["bars"] = new JArray(Bars(request).Select(b => new JObject { ["t"] = b.Time, ["o"] = b.Open, ["h"] = b.High, ["l"] = b.Low, ["c"] = b.Close, ["v"] = b.Volume })) }),
                 "position/searchopen" => Ok(new JObject { ["positions"] = new JArray(Locked(positions, l => l.Where(p => (int)p["accountId"] == (int)request.GetValue("accountId", StringComparison.OrdinalIgnoreCase)).ToList())) }),
-                "order/searchopen" or "order/search" => Ok(new JObject { ["orders"] = new JArray() }),
-                "trade/search" => Ok(new JObject { ["trades"] = new JArray() }),
+                "order/searchopen" => Ok(new JObject { ["orders"] = new JArray(OpenOrders((int?)Field(request, "accountId") ?? 0)) }),
+                "order/search" => Ok(new JObject { ["orders"] = Search(orders, request) }),
+                "trade/search" => Ok(new JObject { ["trades"] = Search(trades, request) }),
+                "order/place" => PlaceOrder(request),
+                "order/modify" => ChangeOrder(request, cancel: false),
+                "order/cancel" => ChangeOrder(request, cancel: true),
                 _ => Error(404, "Unknown endpoint " + path)
             };
         context.Response.ContentType = "application/json";
@@ -192,14 +357,14 @@ public sealed class MarketHub(ProjectXTestServer server) : Hub
 
     public void SubscribeContractQuotes(string contractId) => server.QuoteSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
     public void UnsubscribeContractQuotes(string contractId) { if (server.QuoteSubscribers.TryGetValue(contractId, out var c)) c.TryRemove(Context.ConnectionId, out _); }
-    public void SubscribeContractTrades(string contractId) { }
-    public void UnsubscribeContractTrades(string contractId) { }
-    public void SubscribeContractMarketDepth(string contractId) { }
-    public void UnsubscribeContractMarketDepth(string contractId) { }
+    public void SubscribeContractTrades(string contractId) => server.TradeSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
+    public void UnsubscribeContractTrades(string contractId) { if (server.TradeSubscribers.TryGetValue(contractId, out var c)) c.TryRemove(Context.ConnectionId, out _); }
+    public void SubscribeContractMarketDepth(string contractId) => server.DepthSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
+    public void UnsubscribeContractMarketDepth(string contractId) { if (server.DepthSubscribers.TryGetValue(contractId, out var c)) c.TryRemove(Context.ConnectionId, out _); }
 
     public override Task OnDisconnectedAsync(Exception exception)
     {
-        foreach (var c in server.QuoteSubscribers.Values)
+        foreach (var c in server.QuoteSubscribers.Values.Concat(server.TradeSubscribers.Values).Concat(server.DepthSubscribers.Values))
             c.TryRemove(Context.ConnectionId, out _);
         return Task.CompletedTask;
     }
@@ -215,12 +380,22 @@ public sealed class UserHub(ProjectXTestServer server) : Hub
         return Task.CompletedTask;
     }
 
-    public void SubscribeAccounts() => server.UserSubscriptions.TryAdd("accounts", 0);
-    public void UnsubscribeAccounts() => server.UserSubscriptions.TryRemove("accounts", out _);
-    public void SubscribeOrders(int accountId) => server.UserSubscriptions.TryAdd("orders:" + accountId, 0);
-    public void UnsubscribeOrders(int accountId) => server.UserSubscriptions.TryRemove("orders:" + accountId, out _);
-    public void SubscribePositions(int accountId) => server.UserSubscriptions.TryAdd("positions:" + accountId, 0);
-    public void UnsubscribePositions(int accountId) => server.UserSubscriptions.TryRemove("positions:" + accountId, out _);
-    public void SubscribeTrades(int accountId) => server.UserSubscriptions.TryAdd("trades:" + accountId, 0);
-    public void UnsubscribeTrades(int accountId) => server.UserSubscriptions.TryRemove("trades:" + accountId, out _);
+    public void SubscribeAccounts() => Subscribe("accounts");
+    public void UnsubscribeAccounts() => Unsubscribe("accounts");
+    public void SubscribeOrders(int accountId) => Subscribe("orders:" + accountId);
+    public void UnsubscribeOrders(int accountId) => Unsubscribe("orders:" + accountId);
+    public void SubscribePositions(int accountId) => Subscribe("positions:" + accountId);
+    public void UnsubscribePositions(int accountId) => Unsubscribe("positions:" + accountId);
+    public void SubscribeTrades(int accountId) => Subscribe("trades:" + accountId);
+    public void UnsubscribeTrades(int accountId) => Unsubscribe("trades:" + accountId);
+
+    private void Subscribe(string subscription) => server.UserSubscriptions.GetOrAdd(subscription, _ => new()).TryAdd(Context.ConnectionId, 0);
+    private void Unsubscribe(string subscription) { if (server.UserSubscriptions.TryGetValue(subscription, out var c)) c.TryRemove(Context.ConnectionId, out _); }
+
+    public override Task OnDisconnectedAsync(Exception exception)
+    {
+        foreach (var c in server.UserSubscriptions.Values)
+            c.TryRemove(Context.ConnectionId, out _);
+        return Task.CompletedTask;
+    }
 }

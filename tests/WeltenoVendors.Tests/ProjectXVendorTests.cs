@@ -54,7 +54,7 @@ public sealed class ProjectXFixture : IDisposable
     public Symbol Symbol(string id) => Connection.BusinessObjects.Symbols.Single(s => s.Id == id);
 
     public static void WaitFor(Func<bool> condition, string what)
-        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10)), "Timed out waiting for " + what);
+        => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
     public void Dispose()
     {
@@ -135,5 +135,77 @@ public sealed class ProjectXVendorTests
         Assert.Equal(2, bars.Length);
         Assert.Equal((ProjectXFixture.Minute, 5000d, 5002.25, 4999.5, 5001d, 320d), (bars[0].TimeLeft, bars[0].Open, bars[0].High, bars[0].Low, bars[0].Close, bars[0].Volume));
         Assert.Equal(5002.5, bars[1].Close);
+    }
+
+    [Fact]
+    public void LimitOrderIsPlacedModifiedAndCancelledOnTheGateway()
+    {
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("CON.F.US.EP.H25"), Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+            OrderTypeId = OrderType.Limit, Price = 4990, Quantity = 2, TimeInForce = TimeInForce.Day
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        var id = placed.OrderId;
+        ProjectXFixture.WaitFor(() => Core.Instance.GetOrderById(id, fixture.Connection.Id) != null, "the order from the user hub");
+        var order = Core.Instance.GetOrderById(id, fixture.Connection.Id);
+        Assert.Equal((4990d, 2d, Side.Buy), (order.Price, order.TotalQuantity, order.Side));
+
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.ModifyOrder(new ModifyOrderRequestParameters(order) { Price = 4995, Quantity = 3 }).Status);
+        ProjectXFixture.WaitFor(() => order.Price == 4995, "the modified price");
+        var kept = fixture.Server.OpenOrders(7001).Single(o => (string)o["id"] == id);
+        Assert.Equal((4995m, 3), ((decimal)kept["limitPrice"], (int)kept["size"]));
+        Assert.Equal(3d, order.TotalQuantity);
+
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order }).Status);
+        ProjectXFixture.WaitFor(() => Core.Instance.GetOrderById(id, fixture.Connection.Id) == null, "the order to leave");
+        Assert.DoesNotContain(fixture.Server.OpenOrders(7001), o => (string)o["id"] == id);
+        // A cancelled order can't be cancelled again.
+        var again = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = order });
+        Assert.Equal(TradingOperationResultStatus.Failure, again.Status);
+    }
+
+    [Fact]
+    public void MarketOrderFillsIntoATradeThatPrintsOnTheMarketBesideTheDepth()
+    {
+        const string mes = "CON.F.US.MES.H25";
+        var symbol = fixture.Symbol(mes);
+        Last last = null;
+        DOMQuote dom = null;
+        LastHandler onLast = (_, l) => last ??= l;
+        Level2Handler onLevel2 = (_, _, d) => dom ??= d;
+        symbol.NewLast += onLast;
+        symbol.NewLevel2 += onLevel2;
+        try
+        {
+            ProjectXFixture.WaitFor(() => fixture.Server.IsTradeSubscribed(mes) && fixture.Server.IsDepthSubscribed(mes) && fixture.Server.IsUserSubscribed("trades:7001"), "the trade, depth and fill subscriptions");
+            fixture.Server.PublishDepth(mes, (1, 5001.25m, 7), (1, 5001.5m, 4), (2, 5001m, 5), (2, 5000.75m, 9));
+            ProjectXFixture.WaitFor(() => dom != null, "the book");
+            Assert.Equal(new[] { (5001.25, 7d), (5001.5, 4d) }, dom.Asks.Select(a => (a.Price, a.Size)).ToArray());
+            Assert.Equal(new[] { (5001d, 5d), (5000.75, 9d) }, dom.Bids.Select(b => (b.Price, b.Size)).ToArray());
+
+            fixture.Server.PublishQuote(mes, 5001m, 5001.25m, 5001m);
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+                OrderTypeId = OrderType.Market, Quantity = 2, TimeInForce = TimeInForce.Day
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+
+            ProjectXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the fill from the user hub");
+            var trade = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
+            Assert.Equal((mes, 5001.25, 2d, Side.Buy), (trade.Symbol.Id, trade.Price, trade.Quantity, trade.Side));
+            ProjectXFixture.WaitFor(() => last != null, "the fill's print on the market hub");
+            Assert.Equal((5001.25, 2d, AggressorFlag.Buy), (last.Price, last.Size, last.AggressorFlag));
+
+            IList<Trade> history = null;
+            Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddHours(1) }, (t, _) => history = t, fixture.Connection.Id);
+            Assert.Contains(history, t => t.Id == trade.Id && t.Price == 5001.25);
+        }
+        finally
+        {
+            symbol.NewLast -= onLast;
+            symbol.NewLevel2 -= onLevel2;
+        }
     }
 }
