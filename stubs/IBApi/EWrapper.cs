@@ -21,4 +21,5 @@ public interface EWrapper
         double realisedPNL, string accountName);
     void orderStatus(int orderId, string status, decimal filled, decimal remaining, double avgFillPrice, long permId, int parentId,
         double lastFillPrice, int clientId, string whyHeld, double mktCapPrice);
+    void pnlSingle(int reqId, decimal pos, double dailyPnL, double unrealizedPnL, double realizedPnL, double value);
 }

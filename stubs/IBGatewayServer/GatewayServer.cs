@@ -1,7 +1,9 @@
 // Stands in for the broker's trading workstation / gateway: a socket server on 127.0.0.1 speaking the framed protocol
 // of stubs/IBApi (4-byte big-endian length, '\0'-separated fields, first the message name). It holds a list of
-// instruments, answers contract searches from it, streams quotes for subscribed contracts, builds daily bars and
-// keeps orders.
+// instruments, answers contract searches from it, streams quotes for subscribed contracts, builds daily bars, keeps
+// orders (a market order, or a limit order its price reaches, fills at once at the ask or bid and changes the portfolio,
+// which goes to the account's subscribers as a portfolio update) and streams each position's P/L (reqPnLSingle: on
+// the request and on each new mark price).
 using System.Buffers.Binary;
 using System.Collections.Concurrent;
 using System.Globalization;
@@ -20,6 +22,9 @@ public sealed class GatewayServer : IDisposable
     private readonly TcpListener listener = new(IPAddress.Loopback, 0);
     private readonly CancellationTokenSource cts = new();
     private int nextOrderId = 1;
+    private readonly ConcurrentDictionary<int, (string Account, int ConId, Action<object[]> Send)> pnlRequests = new();
+    private readonly ConcurrentDictionary<string, Action<object[]>> accountSubscribers = new();
+    private readonly ConcurrentDictionary<int, double> marks = new();
 
     public List<Instrument> Instruments { get; } = new()
     {
@@ -31,12 +36,49 @@ public sealed class GatewayServer : IDisposable
     /// <summary>Portfolio lines sent on an account-updates subscription: account, instrument, exchange, position, average cost.</summary>
     public List<(string Account, Instrument Instrument, string Exchange, decimal Position, double AverageCost)> Portfolio { get; } = new();
     public ConcurrentDictionary<int, string> OrderStates { get; } = new();
+    /// <summary>The exchange of the contract each order was sent on.</summary>
+    public ConcurrentDictionary<int, string> OrderExchanges { get; } = new();
     /// <summary>Client ids of every handshake seen, in order.</summary>
     public ConcurrentQueue<int> ClientIds { get; } = new();
     /// <summary>Names of all messages received, in order.</summary>
     public ConcurrentQueue<string> Received { get; } = new();
 
     public int Port => ((IPEndPoint)listener.LocalEndpoint).Port;
+
+    /// <summary>A new mark price of an instrument: each P/L subscription of a position in it gets its new P/L.</summary>
+    public void Mark(int conId, double price)
+    {
+        marks[conId] = price;
+        foreach (var (reqId, r) in pnlRequests.Where(p => p.Value.ConId == conId))
+            SendPnl(reqId, r.Account, conId, r.Send);
+    }
+
+    private double Price(Instrument i) => marks.TryGetValue(i.ConId, out var p) ? p : i.Price;
+
+    /// <summary>pnlSingle: the account's position in the instrument (all its lines), its daily and unrealized P/L at the mark, its value.</summary>
+    private void SendPnl(int reqId, string account, int conId, Action<object[]> send)
+    {
+        List<(string Account, Instrument Instrument, string Exchange, decimal Position, double AverageCost)> lines;
+        lock (Portfolio)
+            lines = Portfolio.Where(l => l.Account == account && l.Instrument.ConId == conId).ToList();
+        if (lines.Count == 0)
+            return;
+        var price = Price(lines[0].Instrument);
+        decimal position = lines.Sum(l => l.Position);
+        double unrealized = lines.Sum(l => (double)l.Position * (price - l.AverageCost));
+        send(new object[] { "pnlSingle", reqId, position, price - lines[0].Instrument.Price, unrealized, 0, (double)position * price });
+    }
+
+    private void SendPortfolioLine(Action<object[]> send, string account, Instrument i, string exchange)
+    {
+        List<(string Account, Instrument Instrument, string Exchange, decimal Position, double AverageCost)> lines;
+        lock (Portfolio)
+            lines = Portfolio.Where(l => l.Account == account && l.Instrument.ConId == i.ConId && l.Exchange == exchange).ToList();
+        decimal position = lines.Sum(l => l.Position);
+        double cost = position == 0 ? 0 : lines.Sum(l => (double)l.Position * l.AverageCost) / (double)position, price = Price(i);
+        send(new object[] { "updatePortfolio", i.ConId, i.Symbol, i.SecType, "", 0, "", i.Multiplier, exchange, "", i.Currency, i.Symbol, i.Symbol,
+            position, price, (double)position * price, cost, (double)position * (price - cost), 0, account });
+    }
 
     public GatewayServer()
     {
@@ -98,12 +140,26 @@ public sealed class GatewayServer : IDisposable
                 break;
             case "reqAccountUpdates":
                 if (f[1] != "1") break;
-                foreach (var l in Portfolio.Where(l => l.Account == f[2]))
+                accountSubscribers[f[2]] = send;
+                List<(string Account, Instrument Instrument, string Exchange, decimal Position, double AverageCost)> held;
+                lock (Portfolio)
+                    held = Portfolio.Where(l => l.Account == f[2]).ToList();
+                foreach (var l in held)
                 {
                     var i = l.Instrument;
                     Send("updatePortfolio", i.ConId, i.Symbol, i.SecType, "", 0, "", i.Multiplier, l.Exchange, "", i.Currency, i.Symbol, i.Symbol,
-                        l.Position, i.Price, (double)l.Position * i.Price, l.AverageCost, ((double)l.Position) * (i.Price - l.AverageCost), 0, l.Account);
+                        l.Position, Price(i), (double)l.Position * Price(i), l.AverageCost, ((double)l.Position) * (Price(i) - l.AverageCost), 0, l.Account);
                 }
+                break;
+            case "reqPnLSingle":
+            {
+                int reqId = int.Parse(f[1], Inv);
+                pnlRequests[reqId] = (f[2], int.Parse(f[4], Inv), send);
+                SendPnl(reqId, f[2], int.Parse(f[4], Inv), send);
+                break;
+            }
+            case "cancelPnLSingle":
+                pnlRequests.TryRemove(int.Parse(f[1], Inv), out _);
                 break;
             case "reqIds":
                 Send("nextValidId", nextOrderId);
@@ -157,9 +213,25 @@ public sealed class GatewayServer : IDisposable
             case "placeOrder":
             {
                 int id = int.Parse(f[1], Inv);
-                OrderStates[id] = "Submitted";
+                OrderExchanges[id] = f[9];
                 nextOrderId = Math.Max(nextOrderId, id + 1);
-                Send("orderStatus", id, "Submitted", 0, f[15], 0, 1000 + id, 0, 0, 0, "", 0);
+                var i = Match(f, 2).FirstOrDefault();
+                bool buy = f[14] == "BUY";
+                decimal quantity = decimal.Parse(f[15], Inv);
+                double fill = i == null ? 0 : buy ? Price(i) + i.MinTick : Price(i) - i.MinTick;
+                bool fills = i != null && (f[16] == "MKT" || (f[16] == "LMT" && (buy ? fill <= double.Parse(f[17], Inv) : fill >= double.Parse(f[17], Inv))));
+                if (!fills)
+                {
+                    OrderStates[id] = "Submitted";
+                    Send("orderStatus", id, "Submitted", 0, f[15], 0, 1000 + id, 0, 0, 0, "", 0);
+                    break;
+                }
+                OrderStates[id] = "Filled";
+                Send("orderStatus", id, "Filled", quantity, 0, fill, 1000 + id, 0, fill, 0, "", 0);
+                lock (Portfolio)
+                    Portfolio.Add((f[20], i, f[9], buy ? quantity : -quantity, fill));
+                if (accountSubscribers.TryGetValue(f[20], out var subscriber))
+                    SendPortfolioLine(subscriber, f[20], i, f[9]);
                 break;
             }
             case "cancelOrder":

@@ -75,6 +75,63 @@ public sealed class VendorTests : IDisposable
     }
 
     [Fact]
+    public void PositionPnL_IsThePortfolioUpdatesThenFollowsTheGatewaysPnlStream()
+    {
+        var aapl = server.Instruments[0];
+        server.Portfolio.Add(("DU100001", aapl, "NASDAQ", 10, 180));
+        Assert.True(Connect(server.Port).Connect().Success);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 10), 60000));
+        var position = connection.BusinessObjects.Positions.Single();
+        // The list of symbols is not fixed: the position's symbol comes with its contract details.
+        var symbol = connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = "AAPL|STK|USD|265598|SMART" });
+        PnLItem GrossPnL() => Core.Instance.CalculatePnL(new PnLRequestParameters
+        {
+            Symbol = symbol, Account = position.Account, PositionId = position.Id, Side = position.Side, Quantity = position.Quantity, OpenPrice = position.OpenPrice, ClosePrice = 1
+        })?.GrossPnL;
+
+        Assert.True(SpinWait.SpinUntil(() => server.Received.Contains("reqPnLSingle"), 60000), "the P/L subscription");
+        // 10 shares bought at 180, marked at 190.25
+        Assert.True(SpinWait.SpinUntil(() => GrossPnL()?.Value == 102.5, 60000), $"P/L {GrossPnL()?.Value}");
+        Assert.Equal("USD", GrossPnL().AssetID);
+
+        server.Mark(aapl.ConId, 200);
+        Assert.True(SpinWait.SpinUntil(() => GrossPnL()?.Value == 200, 60000), $"P/L after the new mark: {GrossPnL()?.Value}");
+    }
+
+    [Fact]
+    public void SmartOrder_GoesOutOnTheSmartContract_FillsAtTheAsk_AndOpensThePosition()
+    {
+        Assert.True(Connect(server.Port).Connect().Success);
+        var found = connection.SearchSymbols(new SearchSymbolsRequestParameters { FilterName = "AAPL" }).Single();
+        var symbol = connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = found.Id });
+        var filled = new ConcurrentQueue<OrderHistory>();
+        Action<OrderHistory> onHistory = h => { if (h.Status == OrderStatus.Filled) filled.Enqueue(h); };
+        Core.Instance.OrdersHistoryAdded += onHistory;
+        try
+        {
+            var smart = new SelectItem("SMART", "SMART");
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = connection.BusinessObjects.GetAccount("DU100001"), Side = Side.Buy, OrderTypeId = OrderType.Market,
+                Quantity = 5, TimeInForce = TimeInForce.Day,
+                AdditionalParameters = new List<SettingItem> { new SettingItemSelectorLocalized("Destination", smart, new List<SelectItem> { smart }) }
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            Assert.True(SpinWait.SpinUntil(() => filled.Any(h => h.Id == placed.OrderId), 60000), "the filled order");
+            Assert.Equal("SMART", server.OrderExchanges[int.Parse(placed.OrderId)]);
+
+            Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 5), 60000), "the position from the portfolio update");
+            var position = connection.BusinessObjects.Positions.Single();
+            Assert.Equal(("DU100001-AAPL|STK|USD|265598|SMART", Side.Buy, 190.26), (position.Id, position.Side, position.OpenPrice));
+            Assert.DoesNotContain(connection.BusinessObjects.Orders, o => o.Id == placed.OrderId);
+        }
+        finally
+        {
+            Core.Instance.OrdersHistoryAdded -= onHistory;
+        }
+    }
+
+    [Fact]
     public void Connect_NoGatewayListening_Fails()
     {
         var port = server.Port;

@@ -1,12 +1,15 @@
 // The vendor proper that SmartOnlyInteractiveBrokersVendor derives from; no file of the repository holds it. Written
 // from its callers (SmartOnlyInteractiveBrokersVendor and IBClient): metadata and settings (host, port), Connect over
-// IBClient, accounts, symbols from contract details (cached), level-1 quotes and daily history bars.
+// IBClient, accounts, symbols from contract details (cached), level-1 quotes, daily history bars, orders placed (on
+// the contract of the order's destination where the vendor names one) with their statuses, and the P/L of each
+// position lot the gateway streams for it (UpdatePnlSingle) after the portfolio update seeded it.
 using System.Collections.Concurrent;
 using System.Globalization;
 using IBApi;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using Contract = IBApi.Contract;
+using Order = IBApi.Order;
 
 namespace InteractiveBrokersVendor;
 
@@ -29,7 +32,9 @@ internal class InteractiveBrokersVendor : Vendor
     private readonly ConcurrentDictionary<int, string> marketDataRequests = new();
     private readonly ConcurrentDictionary<int, (List<IHistoryItem> items, ManualResetEventSlim done)> historyRequests = new();
     private readonly ConcurrentDictionary<int, (double bid, double bidSize, double ask, double askSize)> lastQuotes = new();
+    private readonly ConcurrentDictionary<int, MessageOpenOrder> orders = new();
     private string[] accounts = Array.Empty<string>();
+    private int nextOrderId;
 
     public static VendorMetaData GetVendorMetaData() => new VendorMetaData
     {
@@ -65,6 +70,9 @@ internal class InteractiveBrokersVendor : Vendor
         client.HistoricalData = m => { if (historyRequests.TryGetValue(m.RequestId, out var r)) lock (r.items) r.items.Add(ToBar(m.Bar)); };
         client.HistoricalDataEnd = m => { if (historyRequests.TryGetValue(m.RequestId, out var r)) r.done.Set(); };
         client.UpdatePortfolio = Client_UpdatePortfolio;
+        client.UpdatePnlSingle = Client_UpdatePnlSingle;
+        client.NextValidId = m => Interlocked.Exchange(ref nextOrderId, m.OrderId);
+        client.OrderStatus = Client_OrderStatus;
 
         client.Connect(host, port, 0, connectRequestParameters.CancellationToken);
         if (!client.Connected)
@@ -175,6 +183,121 @@ internal class InteractiveBrokersVendor : Vendor
         var symbol = ToMessageSymbol(waiter.Response[0]);
         contractsCache[requestParameters.SymbolId] = waiter.Response[0].Contract;
         return symbol;
+    }
+
+    #endregion
+
+    #region Trading
+
+    public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
+    {
+        new MarketOrderType(TimeInForce.Day, TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+        new LimitOrderType(TimeInForce.Day, TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
+        new StopOrderType(TimeInForce.Day, TimeInForce.GTC)
+    };
+
+    /// <summary>
+    /// Sends the order under the next order id the gateway gave, on the contract of its destination (where the vendor
+    /// names one) or else the symbol's own; its statuses come back through OrderStatus.
+    /// </summary>
+    public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
+    {
+        var contract = GetContractByDestination(parameters);
+        if (contract == null && !contractsCache.TryGetValue(parameters.SymbolId, out contract))
+            return TradingOperationResult.CreateError(parameters.RequestId, "Unknown symbol " + parameters.SymbolId);
+        if (client is not { Connected: true })
+            return TradingOperationResult.CreateError(parameters.RequestId, "Not connected");
+
+        var order = new Order
+        {
+            Action = parameters.Side == Side.Buy ? IBClient.ACTION_BUY : IBClient.ACTION_SELL,
+            TotalQuantity = (decimal)parameters.Quantity,
+            Account = parameters.AccountId,
+            Tif = parameters.TimeInForce switch
+            {
+                TimeInForce.GTC => IBClient.TIFF_GOODTILLCANCEL,
+                TimeInForce.IOC => IBClient.TIFF_IMMEDIATEORCANCEL,
+                TimeInForce.FOK => IBClient.TIFF_FILLORKILL,
+                _ => IBClient.TIFF_DAY
+            }
+        };
+        switch (parameters.OrderTypeId)
+        {
+            case OrderType.Market:
+                order.OrderType = IBClient.ORDERTYPE_MARKET;
+                break;
+            case OrderType.Limit:
+                order.OrderType = IBClient.ORDERTYPE_LIMIT;
+                order.LmtPrice = parameters.Price;
+                break;
+            case OrderType.Stop:
+                order.OrderType = IBClient.ORDERTYPE_STOP;
+                order.AuxPrice = parameters.TriggerPrice;
+                break;
+            default:
+                return TradingOperationResult.CreateError(parameters.RequestId, "Unsupported order type " + parameters.OrderTypeId);
+        }
+
+        int id = Interlocked.Increment(ref nextOrderId) - 1;
+        order.OrderId = id;
+        orders[id] = new MessageOpenOrder(parameters.SymbolId)
+        {
+            OrderId = id.ToString(CultureInfo.InvariantCulture),
+            AccountId = parameters.AccountId,
+            Side = parameters.Side,
+            OrderTypeId = parameters.OrderTypeId,
+            TotalQuantity = parameters.Quantity,
+            Price = parameters.Price,
+            TriggerPrice = parameters.TriggerPrice,
+            TimeInForce = parameters.TimeInForce,
+            Status = OrderStatus.Opened,
+            LastUpdateTime = DateTime.UtcNow
+        };
+        client.PlaceOrder(id, contract, order);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, order.OrderId.ToString(CultureInfo.InvariantCulture));
+    }
+
+    private void Client_OrderStatus(IBMessageOrderStatus e)
+    {
+        if (!orders.TryGetValue(e.OrderId, out var order))
+            return;
+        order.FilledQuantity = (double)e.Filled;
+        if (e.AvgFillPrice > 0)
+            order.AverageFillPrice = e.AvgFillPrice;
+        order.LastUpdateTime = DateTime.UtcNow;
+        order.OriginalStatus = e.Status;
+        switch (e.Status)
+        {
+            case IBClient.ORDER_STATUS_FILLED when e.Remaining == 0:
+                order.Status = OrderStatus.Filled;
+                break;
+            case IBClient.ORDER_STATUS_CANCELED or IBClient.ORDER_STATUS_APICANCELLED:
+                order.Status = OrderStatus.Cancelled;
+                break;
+            case IBClient.ORDER_STATUS_INACTIVE:
+                order.Status = OrderStatus.Refused;
+                break;
+            default:
+                order.Status = e.Filled > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
+                PushMessage(order);
+                PushMessage(new MessageOrderHistory(order));
+                return;
+        }
+        orders.TryRemove(e.OrderId, out _);
+        PushMessage(new MessageOrderHistory(order));
+        PushMessage(new MessageCloseOrder { OrderId = order.OrderId });
+    }
+
+    /// <summary>The P/L of a position lot: the portfolio update's unrealized P/L, then each one the gateway streams for it.</summary>
+    public override PnL CalculatePnL(PnLRequestParameters parameters) =>
+        parameters.PositionId != null && positionsPnlInfo.TryGetValue(parameters.PositionId, out var pnl) ? pnl : null;
+
+    private void Client_UpdatePnlSingle(IBMessageUpdatePnlSingle e)
+    {
+        if (!positionsIdsForPnl.TryGetValue(e.RequestId, out var positionId) || !positionsPnlInfo.TryGetValue(positionId, out var pnl))
+            return;
+        if (!double.IsNaN(e.UnrealizedPnL) && e.UnrealizedPnL != double.MaxValue)
+            positionsPnlInfo[positionId] = new PnL { GrossPnL = new PnLItem { AssetID = pnl.GrossPnL?.AssetID, Value = e.UnrealizedPnL } };
     }
 
     #endregion
