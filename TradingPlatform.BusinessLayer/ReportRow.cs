@@ -9,4 +9,7 @@ public partial class ReportRow
 
     /// <summary>A cell shown as the given text, sorted and compared by its value.</summary>
     public void AddCell(string text, object value, FormattingDescription formattingDescription) => this.Cells.Add(new ReportCell(value, formattingDescription) { GivenText = text });
+
+    /// <summary>The same, with the formatting as the caller holds it (its interface).</summary>
+    public void AddCell(string text, object value, IFormattingDescription formattingDescription) => this.AddCell(text, value, formattingDescription as FormattingDescription);
 }

@@ -30,6 +30,8 @@ namespace Com.Lmax.Api
 
         internal long 낿(string symbol) => GetInstrumentID(symbol);
 
+        internal Instrument 낒(string key) => GetInstrument(key);
+
         internal bool 낿(OrderSpecification orderSpecification, out string error) => PlaceOrder(orderSpecification, out error);
 
         internal bool 낿(CancelOrderRequest cancelOrderRequest, string instructionId, out string error) => CancelOrder(cancelOrderRequest, instructionId, out error);

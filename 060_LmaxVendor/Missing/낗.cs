@@ -30,6 +30,12 @@ namespace 낗
     internal interface 낗낪
     {
         void 낒();
+
+        /// <summary>
+        /// The pages' CSV text as records (LmaxAccount.ParseCsv). LmaxAccount is left out with the browser, and the
+        /// stand-ins below read no page, so there is no text to split.
+        /// </summary>
+        static List<string[]> 낒(string content) => new List<string[]>();
     }
 
     /// <summary>Sign-in details of the browser accounts (their ConnectionParameters).</summary>
@@ -98,9 +104,20 @@ namespace 낗
         internal Dictionary<string, 낗냷> 낒() => new Dictionary<string, 낗냷>();
 
         internal double 낒(string orderId) => 낒().TryGetValue(orderId, out var record) ? record.OpenPrice : 0.0;
+
+        /// <summary>A report page's text for the request's dates (GetResponseForRequest): none without a signed-in browser.</summary>
+        internal string 낿(ReportRequestParameters parameters, string address) => string.Empty;
     }
 
-    internal sealed class 낗낞 : WebAccountStandIn { }
+    internal sealed class 낗낞 : WebAccountStandIn
+    {
+        /// <summary>The account statement's records (GetAccountStatement): none without a signed-in browser.</summary>
+        internal List<string[]> 낿(ReportRequestParameters parameters, out string error)
+        {
+            error = NoBrowser;
+            return new List<string[]>();
+        }
+    }
 
     /// <summary>A symbol's quote subscription state (OrderBookEventState): level one, all levels, the last book event.</summary>
     internal sealed class 낗널
@@ -209,6 +226,8 @@ namespace 낗
         /// </summary>
         internal static readonly HashSet<string> 낒낼넄 = new HashSet<string>();
 
+        internal static double 낿(string text) => LMAXToolKit.ConvertStrToDouble(text);
+
         internal static long 낿(long lmaxTicks) => LMAXToolKit.LMAXTicksToMicrosoftTicks(lmaxTicks);
 
         internal static bool 낿(Instrument instrument) => LMAXToolKit.IsUsesFixedCommission(instrument);
@@ -233,26 +252,25 @@ namespace 낗
             LMAXToolKit.GetDepositCollateralRequirement(schedule, instrumentName, notionalValue);
     }
 
-    /// <summary>
-    /// The report builders (LMAXReport, left out with the web pages it reads, see the project file). No report is
-    /// built: each gives null (the margin schedule too).
-    /// </summary>
+    /// <summary>The report builders (LMAXReport) under the names the vendor calls.</summary>
     internal static class 낗냲
     {
-        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, ICollection<MessageSymbol> symbols) => null;
+        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, ICollection<MessageSymbol> symbols) =>
+            LMAXReport.BuildOrdersHistoryReport(parameters, loader, symbols);
 
-        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges)
-        {
-            chargesBySymbol = null;
-            return null;
-        }
+        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges) =>
+            LMAXReport.BuildAccountStatementReport(parameters, loader, out chargesBySymbol, collectCharges);
 
-        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, string accountName, Dictionary<string, Dictionary<double, double>> chargesBySymbol) => null;
+        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, string accountName, Dictionary<string, Dictionary<double, double>> chargesBySymbol) =>
+            LMAXReport.BuildFixTradesReport(parameters, client, accountName, chargesBySymbol);
 
-        internal static Report 낿(ReportRequestParameters parameters, 낗낞 tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol) => null;
+        internal static Report 낿(ReportRequestParameters parameters, 낗낞 tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol) =>
+            LMAXReport.BuildCsvTradesReport(parameters, tradesLoader, culture, accountName, client, chargesBySymbol);
 
-        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, string accountName) => null;
+        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, string accountName) =>
+            LMAXReport.BuildTradesExportReport(parameters, loader, accountName);
 
-        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, 낗낞 tradesLoader, 낗냅 loader, string accountName) => null;
+        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, 낗낞 tradesLoader, 낗냅 loader, string accountName) =>
+            LMAXReport.BuildTradesReport(parameters, client, tradesLoader, loader, accountName);
     }
 }

@@ -16,4 +16,19 @@ public partial class MessageSymbolInfo
                 this.minLot = value;
         }
     }
+
+    private double lotStep = 1;
+
+    /// <summary>The symbol's quantity step; on a MessageSymbol it is that message's own LotStep.</summary>
+    public double LotStep
+    {
+        get => this is MessageSymbol symbol ? symbol.LotStep : this.lotStep;
+        set
+        {
+            if (this is MessageSymbol symbol)
+                symbol.LotStep = value;
+            else
+                this.lotStep = value;
+        }
+    }
 }

@@ -7,10 +7,12 @@ using System.Globalization;
 
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using TradingPlatform.BusinessLayer.Utils;
 using Com.Lmax.Api;
 using 낗;
 using Instrument = Com.Lmax.Api.OrderBook.Instrument;
 using Convert = System.Convert;
+using 낗낯 = LmaxVendor.LmaxVendorFormattingDescription;
 
 namespace LMAXVendor
 {
@@ -216,7 +218,7 @@ namespace LMAXVendor
 
                             columnIndex++;
 
-                            row.AddCell(text, value);
+                            row.AddCell(text, value, null);
 
                             // Charges are checked once per row, on the entry-type cell. The test
                             // reads raw columns 1, 2, 4 and 5 straight from the line, so it does
