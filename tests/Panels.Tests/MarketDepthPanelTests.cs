@@ -157,6 +157,29 @@ public class MarketDepthPanelTests
         panel.Dispose();
     });
 
+    // The columns stand on the repository's column base (src/DOMColumns' DOMColumnBase): a wheel turned two notches
+    // towards the user over a column scrolls the book two levels down (the settings' one tick a notch).
+    [Fact]
+    public void A_wheel_over_a_column_scrolls_the_book() => ChartPanelClassTests.Branded(() =>
+    {
+        var (vendor, symbol) = Market("MDP6");
+        vendor.SendQuote("MDP6", 99.5, 100);
+        vendor.SendBook("MDP6", Enumerable.Range(0, 60).Select(i => (99.5 - i * 0.5, 1.0)).ToArray(), Enumerable.Range(0, 60).Select(i => (100 + i * 0.5, 1.0)).ToArray());
+        var (panel, control, model) = Open(symbol);
+        for (int i = 0; i < 1200 && model.ItemsCount < 60; i++)
+            Thread.Sleep(50);
+        var column = ((System.Collections.IEnumerable)Field(control, "columnRenderers")).Cast<ScalperRendererBase>().First(c => c.Visible && c.Rectangle.Width > 10);
+
+        typeof(ScalperControlBase).GetMethod("OnMouseWheel", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control,
+            [new ScalperMouseNativeEventArgs(new NativeMouseEventArgs(NativeMouseButtons.None, 0, column.Rectangle.X + 5, column.Rectangle.Bottom - 20, -240))]);
+
+        Assert.Equal(2, model.LevelTop);
+        for (int i = 0; i < 1200 && model.AskItems.FirstOrDefault()?.Price != 101; i++)
+            Thread.Sleep(50);
+        Assert.Equal(101, model.AskItems[0].Price);
+        panel.Dispose();
+    });
+
     // By default the rows are coloured by rows (src/_'s PriceLevelMDColoringModeCumulative): from the best price each
     // row takes the next of the side's five tiers, one row each, and the rows past the last keep the last tier.
     [Fact]

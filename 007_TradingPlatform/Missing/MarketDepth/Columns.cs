@@ -138,7 +138,7 @@ namespace 냤
     /// <summary>
     /// Bar column: each level's size as a bar, its length relative to the largest size shown on either side, growing
     /// from the centre divider (bids to the left, asks to the right), with the size written on it at the divider's side;
-    /// its total (drawn with <see cref="냤냼.TotalAlignment"/>) is the side's total size (shortened when <see cref="낒낔냚"/> is set).
+    /// its total (drawn with <see cref="DOMColumns.DOMColumnBase.TotalAlignment"/>) is the side's total size (shortened when <see cref="낒낔냚"/> is set).
     /// </summary>
     internal class 냤넋 : MDValueColumn
     {

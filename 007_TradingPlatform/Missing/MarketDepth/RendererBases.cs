@@ -73,7 +73,7 @@ namespace 너
     {
         private readonly TotalCellPainter painter = new TotalCellPainter();
 
-        public void 낿(System.Drawing.Graphics gr, 냤.냤냼 column, System.Drawing.Rectangle rect, System.Drawing.Brush brush, System.Drawing.Font font, System.Drawing.StringFormat format)
+        public void 낿(System.Drawing.Graphics gr, DOMColumns.DOMColumnBase column, System.Drawing.Rectangle rect, System.Drawing.Brush brush, System.Drawing.Font font, System.Drawing.StringFormat format)
             => painter.Draw(gr, column, rect, brush, font, format);
     }
 }

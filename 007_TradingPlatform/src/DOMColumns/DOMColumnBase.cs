@@ -551,9 +551,9 @@ namespace DOMColumns
             // A negative delta (wheel toward the user) scrolls down and a positive one scrolls up.
             // A zero delta scrolls nothing but is still taken.
             if (e.Delta < 0)
-                this.Host.ScrollDown(lines);
+                this.Host.낿(lines);
             else if (e.Delta > 0)
-                this.Host.ScrollUp(lines);
+                this.Host.낒(lines);
             return true;
         }
 
@@ -572,12 +572,12 @@ namespace DOMColumns
             // auto-centering mode, unlike the wheel.
             if (e.Key == NativeKey.Up)
             {
-                this.Host.ScrollUp(1);
+                this.Host.낒(1);
                 return true;
             }
             if (e.Key == NativeKey.Down)
             {
-                this.Host.ScrollDown(1);
+                this.Host.낿(1);
                 return true;
             }
             return base.ProcessKeyDown(e);

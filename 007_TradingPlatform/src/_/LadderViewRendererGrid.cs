@@ -27,7 +27,7 @@ namespace 넎
             }
         }
 
-        public List<냤.냤냼> 낒넑냬 = new List<냤.냤냼>();
+        public List<DOMColumns.DOMColumnBase> 낒넑냬 = new List<DOMColumns.DOMColumnBase>();
 
         public 너.너낸 낒넑냂 = 너.너낸.낒냶낻;
 

@@ -7,7 +7,7 @@ namespace 냤 {
 	/// <summary>
 	/// Common base for the depth columns. It has no column id and no total.
 	/// </summary>
-	internal class ScalperMarketDepthColumn : 냤냼 {
+	internal class ScalperMarketDepthColumn : DOMColumns.DOMColumnBase {
 		protected readonly ScalperDataItemType itemType;
 		protected readonly global::Platform.Renderers.LadderView.Model.MDDataModel dataModel;
 		public override string ColumnId => string.Empty;

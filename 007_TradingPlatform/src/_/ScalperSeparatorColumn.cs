@@ -8,7 +8,7 @@ namespace 냤 {
 	/// <summary>
 	/// Column that only separates other columns.
 	/// </summary>
-	internal class ScalperSeparatorColumn : 냤냼 {
+	internal class ScalperSeparatorColumn : DOMColumns.DOMColumnBase {
 		public override bool IsSeparator => true;
 
 		public override string ColumnId => qf.낟넋();

@@ -10,7 +10,7 @@ namespace 너
         /// Draws one total cell; hidden columns, disabled totals and empty text draw nothing, not
         /// even a background.
         /// </summary>
-        public void Draw(Graphics graphics, 냤냼 column, Rectangle bounds, Brush defaultBrush, Font font, StringFormat defaultFormat) {
+        public void Draw(Graphics graphics, DOMColumns.DOMColumnBase column, Rectangle bounds, Brush defaultBrush, Font font, StringFormat defaultFormat) {
             if (!column.Visible) {
                 return;
             }
@@ -28,12 +28,12 @@ namespace 너
                 // The "greater or equal" filter is checked first, so it wins when both thresholds
                 // match; a NaN total always uses the default brush and no fill.
                 if (column.UseTotalFilter && totalValue >= column.TotalFilterValue) {
-                    item = column.낒낻냺;
-                    item2 = column.낒낻넆;
+                    item = column.TotalFilterTextBrush;
+                    item2 = column.TotalFilterBackBrush;
                 }
                 else if (column.UseTotalFilterLess && totalValue < column.TotalFilterLessValue) {
-                    item = column.낒낻냹;
-                    item2 = column.낒낻냫;
+                    item = column.TotalFilterLessTextBrush;
+                    item2 = column.TotalFilterLessBackBrush;
                 }
             }
             // The background is filled before the text so the text stays on top.

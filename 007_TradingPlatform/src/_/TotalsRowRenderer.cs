@@ -16,9 +16,9 @@ namespace 냤
         private Font customFont;
         private StringFormat stringFormat;
         private 너.TotalCellPainter painter;
-        private readonly List<냤냼> columns;
+        private readonly List<DOMColumns.DOMColumnBase> columns;
 
-        public TotalsRowRenderer(ScalperGeneralSettings settings, Level2ModelBase model, List<냤냼> columns)
+        public TotalsRowRenderer(ScalperGeneralSettings settings, Level2ModelBase model, List<DOMColumns.DOMColumnBase> columns)
             : base(settings, model) {
             this.columns = columns;
             painter = new 너.TotalCellPainter();
@@ -39,7 +39,7 @@ namespace 냤
             // The whole row is filled first; per-column highlight fills then paint over it.
             gr.FillRectangle(backBrush, Rectangle);
             for (int i = 0; i < columns.Count; i++) {
-                냤냼 item = columns[i];
+                DOMColumns.DOMColumnBase item = columns[i];
                 Rectangle cellRect = new Rectangle(item.Rectangle.X, Rectangle.Y, item.Rectangle.Width, Rectangle.Height);
                 painter.Draw(gr, item, cellRect, foreBrush, font, stringFormat);
             }

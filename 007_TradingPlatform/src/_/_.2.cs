@@ -23,7 +23,7 @@ namespace 냣
     /// </summary>
     class 냣낳 : ScalperRendererBase
     {
-        public List<냤.냤냼> 낒날냤;
+        public List<DOMColumns.DOMColumnBase> 낒날냤;
         private bool allowSetColumnsVisibility;
 
         private SolidBrush loadingBrushOn;
@@ -37,7 +37,7 @@ namespace 냣
         private StringFormat headerStringFormat;
         private bool isResizing;
         private bool isDragging;
-        private 냤.냤냼 activeColumn;
+        private DOMColumns.DOMColumnBase activeColumn;
 
         private int resizeStartWidth;
         private int resizeStartRight;
@@ -47,7 +47,7 @@ namespace 냣
         private double dragOffset;
         private Point mouseLocation;
         private Point mouseDownLocation;
-        private 냤.냤냼 hoverColumn;
+        private DOMColumns.DOMColumnBase hoverColumn;
         private Action click;
         private bool useSettingsFromColumn;
 
@@ -200,7 +200,7 @@ namespace 냣
             {
                 gr.SmoothingMode = SmoothingMode.HighQuality;
 
-                foreach (냤.냤냼 column in 낒날냤)
+                foreach (DOMColumns.DOMColumnBase column in 낒날냤)
                 {
                     if (!column.Visible)
                     {
@@ -358,7 +358,7 @@ namespace 냣
                     return base.ProcessMouseDown(e);
                 }
 
-                column.너();
+                column.ResetWidth();
                 return true;
             }
 
@@ -401,7 +401,7 @@ namespace 냣
                 // This is the pointer's offset from the column's original right edge. For example,
                 // Right=200, Width=80 and the mouse at 230 give +30, so the new width is 110.
                 var newWidth = x - resizeStartRight;
-                activeColumn.낿(new 너.너낚(activeColumn, resizeStartWidth + newWidth));
+                activeColumn.RaiseResizeRequested(new 너.너낚(activeColumn, resizeStartWidth + newWidth));
 
                 return true;
             }
@@ -478,11 +478,11 @@ namespace 냣
 
                     낒날냤.Insert(index, activeColumn);
 
-                    // Every column's 낒낻넊 is set to its new list position so it matches the display
+                    // Every column's ColumnInternalOrdering is set to its new list position so it matches the display
                     // order.
                     for (int i = 0; i < 낒날냤.Count; i++)
                     {
-                        낒날냤[i].낒낻넊 = i;
+                        낒날냤[i].ColumnInternalOrdering = i;
                     }
 
                     // Click is raised only when a reorder actually took place.
@@ -529,12 +529,12 @@ namespace 냣
                 return NativeCursors.VSplit;
             }
 
-            냤.냤냼 column = null;
+            DOMColumns.DOMColumnBase column = null;
             // Shows the split cursor over the first column that passes the same filters as
             // Column(ScalperMouseNativeEventArgs).
             foreach (var v in 낒날냤)
             {
-                if (!v.낒낻냾)
+                if (!v.Resizable)
                 {
                     continue;
                 }
@@ -544,7 +544,7 @@ namespace 냣
                     continue;
                 }
 
-                if (!v.냎(location.X))
+                if (!v.IsOnResizeBorder(location.X))
                 {
                     continue;
                 }
@@ -580,7 +580,7 @@ namespace 냣
             if (column != null)
             {
                 // Column-specific items come first, followed by a separator.
-                var menus = column.냭();
+                var menus = column.GetMenuItems();
                 if (menus != null)
                 {
                     result.AddRange(menus.ToArray());
@@ -646,7 +646,7 @@ namespace 냣
         /// Hit-tests each visible column stretched to the header's Y and height, so the column's
         /// own vertical bounds are ignored. The first column in list order wins.
         /// </summary>
-        냤.냤냼 Column(Point a)
+        DOMColumns.DOMColumnBase Column(Point a)
         {
             foreach (var column in 낒날냤)
             {
@@ -672,13 +672,13 @@ namespace 냣
         /// Only visible columns that are not temporarily disabled are tested against the X
         /// coordinate. The Y coordinate is not used.
         /// </summary>
-        냤.냤냼 Column(ScalperMouseNativeEventArgs a)
+        DOMColumns.DOMColumnBase Column(ScalperMouseNativeEventArgs a)
         {
             return 낒날냤
                 .Where(x => x.Visible)
-                .Where(x => x.낒낻냾)
+                .Where(x => x.Resizable)
                 .Where(x => !x.ResizeTempDisabled)
-                .FirstOrDefault(x => x.냎(a.X));
+                .FirstOrDefault(x => x.IsOnResizeBorder(a.X));
         }
     }
 }

@@ -8,11 +8,11 @@ namespace 너
     /// </summary>
     internal class 너낚 : EventArgs
     {
-        private 냤.냤냼 column;
+        private DOMColumns.DOMColumnBase column;
 
         private int newWidth;
 
-        public 냤.냤냼 Column
+        public DOMColumns.DOMColumnBase Column
         {
             get
             {
@@ -38,7 +38,7 @@ namespace 너
             }
         }
 
-        public 너낚(냤.냤냼 ladderView, int newWidth)
+        public 너낚(DOMColumns.DOMColumnBase ladderView, int newWidth)
         {
             Column = ladderView;
             NewWidth = newWidth;

@@ -108,7 +108,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Columns in their display order.
     /// </summary>
-    private readonly List<냤냼> columnRenderers;
+    private readonly List<DOMColumns.DOMColumnBase> columnRenderers;
     /// <summary>
     /// Renderer placed at the right edge of the data area.
     /// </summary>
@@ -188,13 +188,13 @@ public class MarketDepthControl : ScalperControlBase
     public MarketDepthControl(INativeWindow window, IGetOrderParameters visualTradingController, IFormattedValueProvider formattedValueProvider)
         : base(window, visualTradingController, formattedValueProvider)
     {
-        columnRenderers = new List<냤냼>();
+        columnRenderers = new List<DOMColumns.DOMColumnBase>();
     }
 
     /// <inheritdoc />
     protected override void UpdateColumnSorting()
     {
-        columnRenderers.Sort((a, b) => a.낒낻넊.CompareTo(b.낒낻넊));
+        columnRenderers.Sort((a, b) => a.ColumnInternalOrdering.CompareTo(b.ColumnInternalOrdering));
     }
 
     /// <inheritdoc />
@@ -219,7 +219,7 @@ public class MarketDepthControl : ScalperControlBase
 
         var columns = columnRenderers;
 
-        columns.AddRange(new 냤냼[]
+        columns.AddRange(new DOMColumns.DOMColumnBase[]
         {
             bidOrdersColumn = new 냤냍(GeneralSettings, mdDataModel, ScalperDataItemType.Bid)
             {
@@ -255,7 +255,7 @@ public class MarketDepthControl : ScalperControlBase
             centerSeparator = new ScalperSeparatorColumn(GeneralSettings, mdDataModel)
             {
                 Name = g.qf.낟넋(),
-                낒낻냾 = false,
+                Resizable = false,
                 낒낻낖 = true
             },
             askVolumeColumn = new 냤냰(GeneralSettings, mdDataModel, ScalperDataItemType.Ask)
@@ -299,7 +299,7 @@ public class MarketDepthControl : ScalperControlBase
 
         // The last column in display order has this flag cleared, matching the divider, which has
         // it cleared too.
-        columnRenderers[columnRenderers.Count - 1].낒낻냾 = false;
+        columnRenderers[columnRenderers.Count - 1].Resizable = false;
 
         // The order values have to be assigned after every column is in the list, so the first
         // gets 0 and the last gets Count - 1.
@@ -309,8 +309,8 @@ public class MarketDepthControl : ScalperControlBase
             // Display order starts as the order of insertion: bid columns, then the divider, then
             // ask columns mirrored around it. The sort in UpdateColumnSorting reorders by this
             // value.
-            r.낒낻넊 = i++;
-            r.낿(OnColumnResizing);
+            r.ColumnInternalOrdering = i++;
+            r.ResizeRequested += OnColumnResizing;
             r.VisibilityChanged += OnColumnVisibilityChanged;
         }
 
@@ -352,7 +352,7 @@ public class MarketDepthControl : ScalperControlBase
 
         for (int i = 0; i < columnRenderers.Count; i++)
         {
-            냤냼 column1 = columnRenderers[i];
+            DOMColumns.DOMColumnBase column1 = columnRenderers[i];
             if (!column1.Visible)
             {
                 continue;
@@ -476,7 +476,7 @@ public class MarketDepthControl : ScalperControlBase
 
         foreach (var column in columnRenderers)
         {
-            if (column.냎(e.Location.X))
+            if (column.IsOnResizeBorder(e.Location.X))
             {
                 // The split cursor shows only when the pointer is over a column edge and inside
                 // the header's vertical band. The header spans the full width, so both of its
@@ -552,7 +552,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Sets the width of a column and spreads the difference over the following columns.
     /// </summary>
-    private void ResizeColumn(냤냼 a, int b)
+    private void ResizeColumn(DOMColumns.DOMColumnBase a, int b)
     {
         if (a == null)
         {
