@@ -68,7 +68,7 @@ internal sealed class RandomQuoteGenerator : QuoteGeneratorBase
 		PriceLevelItem firstAsk = asks.FirstOrDefault();
 		PriceLevelItem firstBid = bids.FirstOrDefault();
 
-		List<Last> gennedTrades = this.GenerateTrades( firstBid?.Price, firstAsk?.Price, this.previousDOM );
+		List<Last> gennedTrades = this.GenerateTrades( firstAsk?.Price, firstBid?.Price, this.previousDOM );
 
 		DomWrapper generatedDom = new()
 		{
