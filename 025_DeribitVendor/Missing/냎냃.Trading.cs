@@ -1,7 +1,7 @@
 // The trading vendor (DeribitTradingVendor) names the signed client DeribitClient and calls its requests by readable
 // names; these join each name to the client's own request (src/_/__.nst.cs), in the order the part lists them
 // (constants.cs JRpcMethods: account summary, open orders, positions; subscribe, unsubscribe). The requests the signed
-// client lacks (user trades, book summary) are sent under the method names of constants.cs, with
+// client lacks (user trades, book summary, the funding report's transaction log) are sent under the method names of constants.cs, with
 // the client's own parameter keys.
 using DeribitVendor;
 using TradingPlatform.VendorAPI.Deribit;
@@ -68,6 +68,29 @@ namespace 냎
 
         /// <summary>The deposits report's name for the client's page of deposits.</summary>
         internal 냎낚[] GetTransferList(CancellationToken token, 냎냻 currency, int count, int offset, out 냎냼 error) => this.낿(token, currency, count, offset, out error);
+
+        /// <summary>The exchange's transaction log (its public method name; the client names it nowhere).</summary>
+        internal const string TransactionLogMethod = "private/get_transaction_log";
+
+        /// <summary>One page of the transaction log's entries of a type in a period; a continuation from the previous page goes on from it.</summary>
+        internal DeribitTransactionLogPage GetTransactionLog(CancellationToken token, 냎냻 currency, DateTime start, DateTime end, string query, int count, long? continuation, out 냎냼 error)
+        {
+            var request = new 냎냧
+            {
+                Method = TransactionLogMethod,
+                Params = new Dictionary<string, object>
+                {
+                    [냎낣.냎넁] = currency.GetEnumMember(),
+                    [냎낣.냎냟] = new DateTimeOffset(start).ToUnixTimeMilliseconds(),
+                    [냎낣.냎넑] = new DateTimeOffset(end).ToUnixTimeMilliseconds(),
+                    ["query"] = query,
+                    [냎낣.냎났] = count
+                }
+            };
+            if (continuation != null)
+                request.Params["continuation"] = continuation.Value;
+            return this.낿<DeribitTransactionLogPage>(request, token, out error)?.Result;
+        }
 
         /// <summary>The withdrawals report's name (offset before count) for the client's page of withdrawals.</summary>
         internal 냎낾[] GetWithdrawals(CancellationToken token, 냎냻 currency, int offset, int count, out 냎냼 error) => this.낭(token, currency, count, offset, out error);

@@ -76,6 +76,9 @@ namespace 냎
                 case JRpcMethods.api_private_user_trades_by_instrument_and_time:
                     message.Response = data.ToObject<DeribitResult<DeribitTradesResult>>();
                     return;
+                case 냎.냎냃.TransactionLogMethod:
+                    message.Response = data.ToObject<DeribitResult<DeribitTransactionLogPage>>();
+                    return;
                 case PublicDataSubKeys.endpoint_get_book_summary_by_instrument:
                     message.Response = data.ToObject<DeribitResult<IList<DeribitTicker>>>();
                     return;

@@ -3,8 +3,8 @@
 // client takes from its hidden table are the markers it sends ("{냎낣.냎냽}"...); the requests it names in plain text
 // (constants.cs) are served under those names. The server keeps an account per currency, orders, positions and user
 // trades: buy/sell (limit, market, stop-limit, stop-market; post-only and reduce-only), edit, cancel, cancel all by
-// instrument, close position, open orders, positions, account summary, user trades, deposits and withdrawals, book
-// summary. Inverse contracts: amounts are in USD, margin and P/L in the coin. Market orders fill at the mark price
+// instrument, close position, open orders, positions, account summary, user trades, deposits and withdrawals, the
+// transaction log (private/get_transaction_log by type, continued by entry id), book summary. Inverse contracts: amounts are in USD, margin and P/L in the coin. Market orders fill at the mark price
 // (SetMarkPrice); resting limits fill when the mark crosses them; stops trigger when it reaches them. After each change
 // a session that subscribed its private channels (with its access token) gets the user.changes and user.portfolio
 // pushes (channel names of constants.cs; the client's own channel names are markers).
@@ -18,7 +18,8 @@ public sealed partial class DeribitExchange
     private const string AccountSummary = "{냎낣.냎낒낿}", OpenOrders = "{냎낣.냎낒낒}", Positions = "{냎낣.냎낒낭}", Buy = "{냎낣.냎냽}",
         Sell = "{냎낣.냎낝}", Edit = "{냎낣.냎낹}", Cancel = "{냎낣.냎낥}", CancelAll = "{냎낣.냎낼}", ClosePosition = "{냎낣.냎냥}",
         PrivateSubscribe = "{냎낣.냎냹}", PrivateUnsubscribe = "{냎낣.냎넉}", UserTrades = "private/get_user_trades_by_instrument_and_time",
-        BookSummary = "/public/get_book_summary_by_instrument", Deposits = "{냎낣.냎낒낰}", Withdrawals = "{냎낣.냎낒낣}";
+        BookSummary = "/public/get_book_summary_by_instrument", Deposits = "{냎낣.냎낒낰}", Withdrawals = "{냎낣.냎낒낣}",
+        TransactionLog = "private/get_transaction_log";
     private const string PCurrency = "{냎낣.냎넁}", PInstrument = "{냎낣.냎냪}", PAmount = "{냎낣.냎낒납}", PType = "{냎낣.냎냋}",
         PLabel = "{냎낣.냎낒낷}", PTif = "{냎낣.냎낒냂}", PPostOnly = "{냎낣.냎낒낤}", PReduceOnly = "{냎낣.냎낒냭}", PTrigger = "{냎낣.냎낒너}",
         PPrice = "{냎낣.냎낒난}", PTriggerPrice = "{냎낣.냎낒냣}", POrderId = "{냎낣.냎낒넎}", PChannels = "{냎낣.냎냜}", PToken = "{냎낣.냎낒냀}",
@@ -52,6 +53,7 @@ public sealed partial class DeribitExchange
     private readonly Dictionary<string, decimal> marks = new();
     private readonly List<JObject> userTrades = new();
     private readonly List<(string Method, string Currency, JObject Item)> transfers = new();
+    private readonly List<JObject> transactionLog = new();
     private int nextOrder, nextTrade;
 
     public void SetBalance(string currency, decimal balance)
@@ -83,6 +85,17 @@ public sealed partial class DeribitExchange
             ["confirmed_timestamp"] = Ms(time), ["id"] = transfers.Count + 1, ["priority"] = "high"
         }));
 
+    /// <summary>A transaction-log entry of a type ("settlement" with its funding payment interest_pl, "trade"...).</summary>
+    public void AddLogEntry(string type, string currency, string instrument, DateTime time, decimal interestPl, decimal position, decimal balance)
+    {
+        lock (tradingLock)
+            transactionLog.Add(new JObject
+            {
+                ["id"] = transactionLog.Count + 1, ["type"] = type, ["currency"] = currency, ["instrument_name"] = instrument,
+                ["timestamp"] = Ms(time), ["interest_pl"] = interestPl, ["position"] = position, ["balance"] = balance
+            });
+    }
+
     /// <summary>Sets an instrument's mark price: stops it reaches trigger, resting limits it crosses fill.</summary>
     public void SetMarkPrice(string instrument, decimal price)
     {
@@ -111,7 +124,7 @@ public sealed partial class DeribitExchange
         switch (method)
         {
             case AccountSummary: case OpenOrders: case Positions: case Buy: case Sell: case Edit: case Cancel: case CancelAll:
-            case ClosePosition: case PrivateSubscribe: case PrivateUnsubscribe: case UserTrades: case Deposits: case Withdrawals:
+            case ClosePosition: case PrivateSubscribe: case PrivateUnsubscribe: case UserTrades: case Deposits: case Withdrawals: case TransactionLog:
                 break;
             case BookSummary:
                 lock (tradingLock)
@@ -146,6 +159,7 @@ public sealed partial class DeribitExchange
                 ClosePosition => Close(p),
                 UserTrades => (TradesOfUser(p), null),
                 Deposits or Withdrawals => (Transfers(method, p), null),
+                TransactionLog => (LogPage(p), null),
                 _ => PrivateSubscription(session, method == PrivateSubscribe, p)
             };
             Reply(session, id, outcome.Result, outcome.Error);
@@ -371,6 +385,17 @@ public sealed partial class DeribitExchange
         var all = transfers.Where(t => t.Method == method && t.Currency == p.Value<string>(PCurrency)).Select(t => t.Item).ToList();
         var offset = p.Value<int?>(POffset) ?? 0;
         return new JObject { ["count"] = all.Count, ["data"] = new JArray(all.Skip(offset).Take(p.Value<int?>(PCount) ?? 10)) };
+    }
+
+    /// <summary>The currency's entries of the period whose type the query names, newest first; the continuation is the next entry's id.</summary>
+    private JObject LogPage(JObject p)
+    {
+        var (start, end, count, from) = (p.Value<long>(PStart), p.Value<long>(PEnd), p.Value<int?>(PCount) ?? 100, p.Value<long?>("continuation"));
+        var all = transactionLog.Where(e => e.Value<string>("currency") == p.Value<string>(PCurrency) && e.Value<long>("timestamp") >= start
+                && e.Value<long>("timestamp") <= end && (p.Value<string>("query") is not { Length: > 0 } q || e.Value<string>("type") == q)
+                && (from == null || e.Value<long>("id") <= from))
+            .OrderByDescending(e => e.Value<long>("id")).ToList();
+        return new JObject { ["logs"] = new JArray(all.Take(count)), ["continuation"] = all.Count > count ? all[count]["id"] : null };
     }
 
     private void PushChanges(Order order, IReadOnlyCollection<JObject> trades)

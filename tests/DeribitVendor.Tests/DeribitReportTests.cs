@@ -43,6 +43,20 @@ public sealed class DeribitReportTests
             ((DateTime)row.Values[0], (string)row.Values[3], (string)row.Values[4], (double)row.Values[5], (double)row.Values[6], (string)row.Values[7], (string)row.Values[8]));
     }
 
+    // the funding history lists the settlements' funding payments of the period from every currency's transaction log, by time
+    [Fact]
+    public void FundingReportListsTheFundingPaymentsOfThePeriod()
+    {
+        var t0 = new DateTime(2024, 6, 1, 0, 0, 0, DateTimeKind.Utc);
+        fixture.Server.AddLogEntry("settlement", "BTC", "BTC-PERPETUAL", t0.AddHours(8), -0.0002m, 500m, 1.2m);
+        fixture.Server.AddLogEntry("settlement", "ETH", "ETH-PERPETUAL", t0.AddHours(16), 0.003m, -200m, 4m);
+        fixture.Server.AddLogEntry("settlement", "BTC", "BTC-PERPETUAL", t0.AddDays(-1), 0.5m, 500m, 1m);
+        fixture.Server.AddLogEntry("trade", "BTC", "BTC-PERPETUAL", t0.AddHours(9), 0m, 600m, 1.2m);
+        var report = Generate(40, t0, t0.AddDays(1));
+        Assert.Equal(new[] { (t0.AddHours(8), "BTC-PERPETUAL", "BTC", -0.0002, 500d), (t0.AddHours(16), "ETH-PERPETUAL", "ETH", 0.003, -200d) },
+            report.Rows.Select(r => ((DateTime)r.Values[0], (string)r.Values[1], (string)r.Values[2], (double)r.Values[3], (double)r.Values[4])));
+    }
+
     // fault: the pager ended at a page wholly out of the period, and advanced by the rows kept, so a partly kept page came twice
     [Fact]
     public void DepositsPagedPastRecordsOutOfThePeriodAreListedOnce()
