@@ -66,7 +66,7 @@ namespace DeribitVendor
         {
             DeribitOrderType.Market => OrderType.Market,
             DeribitOrderType.StopLimit => OrderType.StopLimit,
-            DeribitOrderType.StopMarket => API.StringTable.StopMarketId(),
+            DeribitOrderType.StopMarket => StringTable.StopMarketId(),
             _ => OrderType.Limit
         };
 

@@ -1,7 +1,8 @@
 // The private (account and trading) models of the Deribit JSON-RPC API, written from their reader DeribitTradingVendor
 // and the signed client 냎냃 (src/_/__.nst.cs), which parses the account summary, open orders and positions into them.
 // Field names are those the part's own models use for the same fields (Entities/Position, Common/JSONEndPoints,
-// API/UserInfo), else the exchange's public API names.
+// API/UserInfo), else the exchange's public API names. The account summary, order and position are the part's API/UserInfo, Common/Order and
+// Entities/Position (aliases).
 using System.Runtime.Serialization;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
@@ -27,8 +28,9 @@ namespace DeribitVendor
         Funding,
     }
 
-    /// <summary>The margin and P/L figures of one currency, as the user.portfolio channel pushes them.</summary>
-    internal class DeribitPortfolio
+    /// <summary>The margin and P/L figures of one currency, as the user.portfolio channel pushes them: the base the part's
+    /// account summary (API/UserInfo) names and the repository lacks.</summary>
+    internal class UserMargin
     {
         [JsonProperty("currency")]
         public string Currency { get; set; }
@@ -74,103 +76,6 @@ namespace DeribitVendor
 
         [JsonProperty("total_pl")]
         public decimal TotalPL { get; set; }
-    }
-
-    /// <summary>The account summary of one currency (private/get_account_summary, extended): the portfolio plus the user.</summary>
-    internal class DeribitAccountSummary : DeribitPortfolio
-    {
-        [JsonProperty("id")]
-        public string Id { get; set; }
-
-        [JsonProperty("username")]
-        public string UserName { get; set; }
-
-        /// <summary>Takes the margin and P/L figures of a newer portfolio push; the user fields stay.</summary>
-        public void Update(DeribitPortfolio portfolio)
-        {
-            this.Balance = portfolio.Balance;
-            this.AvaliableBalance = portfolio.AvaliableBalance;
-            this.Equity = portfolio.Equity;
-            this.MarginBalance = portfolio.MarginBalance;
-            this.MaintenanceMargin = portfolio.MaintenanceMargin;
-            this.InitialMargin = portfolio.InitialMargin;
-            this.DeltaTotal = portfolio.DeltaTotal;
-            this.FuturesPL = portfolio.FuturesPL;
-            this.FuturesSessionRpl = portfolio.FuturesSessionRpl;
-            this.FuturesSessionUpl = portfolio.FuturesSessionUpl;
-            this.SessionFunding = portfolio.SessionFunding;
-            this.SessionRpl = portfolio.SessionRpl;
-            this.SessionUpl = portfolio.SessionUpl;
-            this.TotalPL = portfolio.TotalPL;
-        }
-    }
-
-    internal class DeribitOrder
-    {
-        [JsonProperty("order_id")]
-        public string OrderId { get; set; }
-
-        [JsonProperty("instrument_name")]
-        public string InstrumentName { get; set; }
-
-        [JsonProperty("label")]
-        public string Label { get; set; }
-
-        /// <summary>Null for a market order.</summary>
-        [JsonProperty("price")]
-        public decimal? Price { get; set; }
-
-        [JsonProperty("direction")]
-        public DeribitDirection Direction { get; set; }
-
-        [JsonProperty("time_in_force")]
-        public DeribitTimeInForce TIF { get; set; }
-
-        [JsonProperty("amount")]
-        public decimal Amount { get; set; }
-
-        [JsonProperty("filled_amount")]
-        public decimal FilledAmount { get; set; }
-
-        [JsonProperty("order_state")]
-        public DeribitOrderState OrderState { get; set; }
-
-        [JsonProperty("order_type")]
-        public DeribitOrderType OrderType { get; set; }
-
-        [JsonProperty("stop_price")]
-        public decimal StopPrice { get; set; }
-
-        [JsonProperty("last_update_timestamp")]
-        public long LastUpdateTimestamp { get; set; }
-
-        [JsonProperty("post_only")]
-        public bool PostOnly { get; set; }
-
-        [JsonProperty("reduce_only")]
-        public bool ReduceOnly { get; set; }
-
-        [JsonProperty("trigger")]
-        public DeribitTriggerType TriggerType { get; set; } = DeribitTriggerType.None;
-    }
-
-    internal class DeribitPosition
-    {
-        [JsonProperty("instrument_name")]
-        public string InstrumentName { get; set; }
-
-        [JsonProperty("direction")]
-        public DeribitDirection Direction { get; set; }
-
-        /// <summary>Signed: negative for a short position.</summary>
-        [JsonProperty("size")]
-        public decimal Size { get; set; }
-
-        [JsonProperty("average_price")]
-        public decimal AveragePrice { get; set; }
-
-        [JsonProperty("estimated_liquidation_price")]
-        public decimal? EstimatedLiquidationPrice { get; set; }
     }
 
     /// <summary>One push of the user.changes channel: the orders, positions and trades one event changed.</summary>

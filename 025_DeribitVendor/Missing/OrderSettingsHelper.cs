@@ -1,6 +1,6 @@
 // The order settings helpers the part's order types (OrderSettingsHelper) and its trading vendor (DeribitOrderSettings)
 // call: both are the part's IList_SettingItem.getSetting (constants.cs) under other names. StringTable is a hidden
-// string table of the order types and the withdrawals report: not in the repository, not guessed; each accessor returns a marker of its name.
+// string table of the order types, the withdrawals report, the instrument and the bars: not in the repository, not guessed; each accessor returns a marker of its name.
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.VendorAPI.Deribit;
 
@@ -19,9 +19,22 @@ namespace DeribitVendor.API
     {
         public static IList<SettingItem> GetAdditionalSettings(OrderRequestParameters parameters) => IList_SettingItem.getSetting(parameters);
     }
+}
 
+namespace DeribitVendor
+{
     internal static class StringTable
     {
+        internal static string SyntheticPrefix() => "{SyntheticPrefix}";
+
+        internal static string UsdcCurrency() => "{UsdcCurrency}";
+
+        internal static string StatusOk() => "{StatusOk}";
+
+        internal static string StatusNoData() => "{StatusNoData}";
+
+        internal static string JsonRpcVersion() => "{JsonRpcVersion}";
+
         internal static string StopMarketId() => "{StopMarketId}";
 
         internal static string StopMarketName() => "{StopMarketName}";

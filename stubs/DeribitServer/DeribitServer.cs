@@ -151,7 +151,9 @@ public sealed partial class DeribitExchange : LocalServer
         var inRange = bars.TryGetValue(instrument, out var all) ? all.Where(b => b.Time >= start && b.Time <= end).OrderBy(b => b.Time).ToList() : new();
         return new JObject
         {
-            ["status"] = inRange.Count == 0 ? "no_data" : "ok",
+            // the client compares the status with its hidden table's ok and no-data words: their markers
+            ["status"] = inRange.Count == 0 ? "{StatusNoData}" : "{StatusOk}",
+            ["volume"] = new JArray(inRange.Select(b => b.Close > 0 ? Math.Round(b.Cost / b.Close, 8) : 0)),
             ["ticks"] = new JArray(inRange.Select(b => b.Time)),
             ["open"] = new JArray(inRange.Select(b => b.Open)),
             ["high"] = new JArray(inRange.Select(b => b.High)),

@@ -619,7 +619,7 @@ namespace DeribitVendor
                     row.AddCell(trade.InstrumentName);
                     row.AddCell(trade.OrderId);
                     row.AddCell(trade.TradeId);
-                    row.AddCell(trade.TradeSeq);
+                    row.AddCell(trade.TradeSequence.ToString());
                     row.AddCell((double)trade.Price, new PriceFormattingDescription((double)trade.Price, trade.InstrumentName));
                     row.AddCell((double)trade.IndexPrice, new PriceFormattingDescription((double)trade.IndexPrice, trade.InstrumentName));
                     row.AddCell(trade.Direction.GetEnumMember());
@@ -821,7 +821,7 @@ namespace DeribitVendor
             // balances, but the account is still refreshed below.
             if (this.accountSummaries.TryGetValue(portfolio.Currency, out var accountSummary))
             {
-                accountSummary.Update(portfolio);
+                accountSummary.UpdateMargin(portfolio);
                 if (this.TryCreateBalances(accountSummary, out var balance))
                 {
                     this.PushMessage(balance);

@@ -88,8 +88,8 @@ namespace DeribitVendor.API
         /// </summary>
         internal void UpdateMargin(UserMargin margin) 
         {
-            // Any UserMargin field that is not listed here keeps its old value after an update.
             Balance = margin.Balance;
+            AvaliableBalance = margin.AvaliableBalance;
             DeltaTotal = margin.DeltaTotal;
             Equity = margin.Equity;
             FuturesPL = margin.FuturesPL;

@@ -3,6 +3,13 @@ using System.Collections.Generic;
 using System.Linq;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using Direction = DeribitVendor.DeribitDirection;
+using EntryType = DeribitVendor.DeribitOrderBookAction;
+using OptionsChainStrike = DeribitVendor.Entities.Instrument;
+using OrderState = DeribitVendor.DeribitOrderState;
+using OrderType = 냎.냎냱;
+using TIF = 냎.냎낔;
+using TriggerType = 냎.냎냠;
 
 namespace DeribitVendor.Common
 {
