@@ -16,6 +16,8 @@ public class Headless : DispatchProxy
     public readonly Dictionary<(string Id, string Event), JavaScriptHandler> Handlers = new();
     public readonly List<(string Id, HtmlAction Action, string Value)> Updates = new();
     public static readonly List<string> Messages = new();
+    /// <summary>The application commands plugins send to the host (e.g. open a plugin).</summary>
+    public static readonly List<ApplicationCommand> Commands = new();
     /// <summary>The host's setting values (037's SettingsManager in the program): no default symbol or account.</summary>
     public static readonly Dictionary<string, object> Settings = new() { ["IsDefaultSymbolEnable"] = false, ["IsDefaultAccountEnable"] = false };
     private readonly Dictionary<string, object> children = new();
@@ -59,6 +61,10 @@ public class Headless : DispatchProxy
                 lock (Messages)
                     Messages.Add(box.Message);
                 box.Callback?.Invoke(MessageBoxResult.Yes);
+                return null;
+            case nameof(IApplication.SendCommand):
+                lock (Commands)
+                    Commands.Add((ApplicationCommand)args[0]);
                 return null;
             case nameof(ISettingsProvider.GetSettingValue) when args.Length == 1:
                 lock (Settings)

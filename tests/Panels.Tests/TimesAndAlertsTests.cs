@@ -41,16 +41,14 @@ public class TimesAndAlertsTests
         lock (Headless.Settings)
             Headless.Settings["pnlAlerts"] = new PnlAlertsContainer { PnlAlerts = { alert } };
 
-        // what the host does at start: the alert manager watches the positions each second
-        var manager = typeof(TorbeNia.ZalvimexPLAlertPlugin).Assembly.GetType("TorbeNia.ZalvimexPLAlertManager")!
-            .GetProperty("Instance", BindingFlags.Public | BindingFlags.Static)!.GetValue(null)!;
-        var triggered = (List<ITriggerItem>)Member(manager, "TriggeredAlertsCache");
+        // the host reads each plugin's GetInfo at loading; the alert plugin's starts its manager watching the positions
+        PanelTests.FindPanels();
+        bool Opened() { lock (Headless.Commands) return Headless.Commands.OfType<ApplicationCommandOpenPlugin>().Any(c => c.Name == "ZalvimexPLAlertPlugin"
+            && c.Parameters.GetParam("ZalvimexPLAlertMessageItem") is TorbeNia.ZalvimexPLAlertMessageItem[] items && items.Any(m => m.Text.Contains("has been reached"))); }
         Thread.Sleep(2500);
-        Assert.DoesNotContain(alert, triggered);
+        Assert.False(Opened());
 
         OpsMarket.Vendor.Quote(id, 103, 103.1);
-        for (int i = 0; i < 40 && !triggered.Contains(alert); i++)
-            Thread.Sleep(100);
-        Assert.Contains(alert, triggered);
+        Assert.True(SpinWait.SpinUntil(Opened, 60000));
     }
 }

@@ -57,6 +57,8 @@ namespace TorbeNia
 
         internal void Initialize()
         {
+            // GetInfo may be read more than once; the handler stays subscribed once.
+            Core.Instance.PositionAdded -= Instance_PositionAdded;
             Core.Instance.PositionAdded += Instance_PositionAdded;
         }
 

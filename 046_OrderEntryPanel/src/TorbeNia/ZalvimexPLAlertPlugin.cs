@@ -17,6 +17,9 @@ namespace TorbeNia
 
 		public static PluginInfo GetInfo()
 		{
+			// The host reads this at plugin loading: the alert manager starts watching the positions then.
+			ZalvimexPLAlertManager.Instance.Initialize();
+
 			return new PluginInfo()
 			{
 				Name = "ZalvimexPLAlertPlugin",
