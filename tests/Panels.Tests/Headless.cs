@@ -18,6 +18,8 @@ public class Headless : DispatchProxy
     public static readonly List<string> Messages = new();
     /// <summary>The application commands plugins send to the host (e.g. open a plugin).</summary>
     public static readonly List<ApplicationCommand> Commands = new();
+    /// <summary>The screens the host keeps for the whole run (037's permanent plugins).</summary>
+    public static readonly List<IPlugin> Screens = new();
     /// <summary>The host's setting values (037's SettingsManager in the program): no default symbol or account.</summary>
     public static readonly Dictionary<string, object> Settings = new() { ["IsDefaultSymbolEnable"] = false, ["IsDefaultAccountEnable"] = false };
     private readonly Dictionary<string, object> children = new();
@@ -62,6 +64,9 @@ public class Headless : DispatchProxy
                     Messages.Add(box.Message);
                 box.Callback?.Invoke(MessageBoxResult.Yes);
                 return null;
+            case "get_" + nameof(IApplication.Screens):
+                lock (Screens)
+                    return Screens.ToArray();
             case nameof(IApplication.SendCommand):
                 lock (Commands)
                     Commands.Add((ApplicationCommand)args[0]);

@@ -77,6 +77,33 @@ public class NotificationCenterTests
     }
 
     [Fact]
+    public void The_control_centres_notifications_button_shows_the_centres_unread_count()
+    {
+        var center = OpenCenter();
+        lock (Headless.Screens)
+            Headless.Screens.Add(center);
+        try
+        {
+            var browser = Headless.Create<IHtmlBindable>();
+            var button = new ControlCenter.ViewControllers.NotificationCenterButtonViewController(browser);
+            button.Initialize();
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Margin call", Text = "-" });
+            Push(TestMarket.Vendor, new MessageDealTicket { Header = "Order filled", Text = "-" });
+
+            // the control center's timer tick
+            button.AsyncUpdate();
+
+            Assert.Contains(("notificationstext", HtmlAction.SetInnerHtml, "2"), ((Headless)(object)browser).Updates);
+        }
+        finally
+        {
+            lock (Headless.Screens)
+                Headless.Screens.Remove(center);
+            center.Dispose();
+        }
+    }
+
+    [Fact]
     public void The_first_enabled_custom_category_whose_condition_holds_takes_the_notice()
     {
         NotificationCustomCategory Category(string name, int priority, string titlePart) => new()

@@ -106,6 +106,10 @@ public class OptionWatchlistPanelTests
         Assert.Equal(pnl, (double)row.GetCellValue(OptionWatchlistColumnDefinition.PNL_COLUMN_ID).value!, 6);
         Assert.Equal(pnl, (double)row.GetCellValue(OptionWatchlistColumnDefinition.PNL_UNREALIZED_COLUMN_ID).value!, 6);
         Assert.Equal(fill * 100, (double)row.GetCellValue(OptionWatchlistColumnDefinition.COST_COLUMN_ID).value!, 6);
+        // the day's P/L in percent: the long leg at the bid against the previous close its day bar brings
+        double prevClose = call.Bid * 0.8;
+        typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(vendor, [new DayBar(call.Id, DateTime.UtcNow) { PreviousClose = prevClose }]);
+        Assert.Equal((call.Bid - prevClose) / prevClose * 100, (double)row.GetCellValue(OptionWatchlistColumnDefinition.PNL_INTERVAL_PCT_COLUMN_ID).value!, 6);
     }
 
     [Fact]

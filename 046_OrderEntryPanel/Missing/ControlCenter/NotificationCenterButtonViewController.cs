@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
@@ -7,8 +8,7 @@ namespace ControlCenter.ViewControllers
 {
     /// <summary>
     /// The control center's notifications button (its class is not in the sources), written from ControlCenter's calls:
-    /// a click opens the notification center. The core keeps no deal tickets to count (it writes them to the log), so
-    /// the timer's update has nothing to mark.
+    /// a click opens the notification center; the timer's update shows the unread count the center shares for it.
     /// </summary>
     internal class NotificationCenterButtonViewController : ButtonViewController
     {
@@ -35,6 +35,10 @@ namespace ControlCenter.ViewControllers
 
         public void AsyncUpdate()
         {
+            // The center is a screen the host keeps for the whole run; none yet, nothing unread.
+            var center = Application.Instance.Screens?.FirstOrDefault(p => p.Name == "NotificationCenterPlugin");
+            int unread = center?.GetSharedPropertyValue("UnreadNotificationCount") as int? ?? 0;
+            this.Text = unread > 0 ? unread.ToString() : string.Empty;
         }
 
         private void NotificationCenterButtonViewController_Click(object sender, EventArgs e)

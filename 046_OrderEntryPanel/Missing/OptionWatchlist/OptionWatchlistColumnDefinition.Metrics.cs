@@ -32,7 +32,7 @@ internal partial class OptionWatchlistColumnDefinition
             Metric("Dollar gamma 1%", 1220, "Change of the dollar delta for a 1% move of the underlier"),
             Metric("Realized P/L", 3910, "P/L of the closed quantity of the watchlist's fills"),
             Metric("Unrealized P/L", 3920, "P/L of the open quantity, marked at bid (long) or ask (short)"),
-            Metric("P/L interval, %", 3930, ""),
+            Metric("P/L interval, %", 3930, "P/L of the open quantity since the previous close, in percent of the previous close"),
             Metric("Break-even points", 3940, "Distance of the underlier to the leg's break-even price at expiration"),
             Metric("Break-even points, %", 3950, "Break-even points in percent of the underlier's price"),
             Metric("Cost", 3960, "Open price times open quantity and lot size"),

@@ -37,6 +37,9 @@ internal partial class OptionWatchlistPaperTableItem
             case OptionWatchlistColumnDefinition.PNL_UNREALIZED_COLUMN_ID:
                 value = UnrealizedPnl(symbol, lot);
                 break;
+            case OptionWatchlistColumnDefinition.PNL_INTERVAL_PCT_COLUMN_ID:
+                value = IntervalPnlPct(symbol);
+                break;
             case OptionWatchlistColumnDefinition.BREAK_EVEN_POINTS_COLUMN_ID:
                 value = BreakEven(symbol) - spot;
                 break;
@@ -55,7 +58,6 @@ internal partial class OptionWatchlistPaperTableItem
                     : AdditionalInfo.OpenQuantity == 0 ? 0 : (AdditionalInfo.OpenQuantity > 0 ? symbol.Bid : symbol.Ask) * AdditionalInfo.OpenQuantity * lot;
                 break;
             default:
-                // P/L interval, % (57): no file says over which interval it is measured; the cell stays empty
                 return (null, null);
         }
         if (double.IsNaN(value) || double.IsInfinity(value))
@@ -63,7 +65,7 @@ internal partial class OptionWatchlistPaperTableItem
         string formatted = columnIndex switch
         {
             OptionWatchlistColumnDefinition.BREAK_EVEN_POINTS_COLUMN_ID or OptionWatchlistColumnDefinition.RESIDUAL_INTRINSIC_VALUE_COLUMN_ID => symbol.FormatPrice(value),
-            OptionWatchlistColumnDefinition.BREAK_EVEN_POINTS_PCT_COLUMN_ID => value.ToString("N2") + "%",
+            OptionWatchlistColumnDefinition.BREAK_EVEN_POINTS_PCT_COLUMN_ID or OptionWatchlistColumnDefinition.PNL_INTERVAL_PCT_COLUMN_ID => value.ToString("N2") + "%",
             OptionWatchlistColumnDefinition.DOLLAR_DELTA_COLUMN_ID or OptionWatchlistColumnDefinition.DOLLAR_GAMMA_COLUMN_ID or OptionWatchlistColumnDefinition.DOLLAR_GAMMA_1PCT_COLUMN_ID => value.ToString("N2"),
             _ => symbol.QuotingCurrency?.FormatPriceWithCurrency(value, true) ?? value.ToString("N2"),
         };
@@ -101,6 +103,20 @@ internal partial class OptionWatchlistPaperTableItem
             return (symbol.Bid - AdditionalInfo.BuyAveragePrice) * net * lot;
         if (net < 0)
             return (AdditionalInfo.SellAveragePrice - symbol.Ask) * -net * lot;
+        return 0;
+    }
+
+    /// <summary>The open quantity's P/L over the day's interval in percent of the previous close: long marked at bid,
+    /// short at ask, as the unrealized P/L.</summary>
+    private double IntervalPnlPct(Symbol symbol)
+    {
+        if (AdditionalInfo == null)
+            return double.NaN;
+        double net = AdditionalInfo.TotalNetQuantity;
+        if (net > 0)
+            return (symbol.Bid - symbol.PrevClose) / symbol.PrevClose * 100;
+        if (net < 0)
+            return (symbol.PrevClose - symbol.Ask) / symbol.PrevClose * 100;
         return 0;
     }
 
