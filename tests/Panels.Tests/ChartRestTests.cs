@@ -149,4 +149,25 @@ public class ChartRestTests
         Assert.Equal(count + 1, levels.Count);
         Assert.True(levels[^1].IsEnabled);
     }
+
+    // The price-scale menu's "week high" switches the level on: the chart's price-levels layer draws it, in the level's
+    // line colour, at the high of the week's bars in the symbol's history.
+    [Fact]
+    public void A_switched_on_week_high_is_drawn_at_the_high_of_the_weeks_history() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = VwapChartTests.OpenChart(VwapTestVendor.Symbol("PLV1"));
+        var item = (PriceLevelItem)typeof(ChartPriceLevelsRenderer).GetMethod("Item", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!
+            .Invoke(chart.PriceLevelsRenderer, [HighLowType.WeekHigh])!;
+        var settings = item.Settings.ToList();
+        settings.OfType<SettingItemLineOptions>().Single().Value = new LineOptions { Color = System.Drawing.Color.Magenta, Width = 1, LineStyle = LineStyle.Solid };
+        item.Settings = settings;
+        Assert.Empty(VwapChartTests.Draw(chart, System.Drawing.Color.Magenta));
+
+        new TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.View.ShowWeekHighChartCommand(chart).Execute();
+
+        List<int> rows = [];
+        Assert.True(SpinWait.SpinUntil(() => (rows = VwapChartTests.Draw(chart, System.Drawing.Color.Magenta)).Count > 0, 60000));
+        double weekHigh = VwapTestVendor.Bars().Max(b => b.High);
+        Assert.InRange(rows.Min(), (int)chart.MainWindow.PointsConverter.GetScreenY(weekHigh) - 1, (int)chart.MainWindow.PointsConverter.GetScreenY(weekHigh) + 1);
+    });
 }

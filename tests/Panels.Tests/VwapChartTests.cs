@@ -93,7 +93,7 @@ public class VwapChartTests
         }
     }
 
-    private static Chart OpenChart(Symbol symbol)
+    internal static Chart OpenChart(Symbol symbol)
     {
         // made as the volume-analysis tests make it, then the branded host put back (the chart's styles read its name)
         var application = TradingPlatform.PresentationLayer.Plugins.Application.Instance;
@@ -135,7 +135,7 @@ public class VwapChartTests
     private static LineOptions Line(Color color) => new() { Color = color, Width = 3, LineStyle = LineStyle.Solid, Enabled = true };
 
     /// <summary>Draws the chart and gives the rows (y) where pixels of the colour are.</summary>
-    private static List<int> Draw(Chart chart, Color color)
+    internal static List<int> Draw(Chart chart, Color color)
     {
         chart.OnResize();
         using var bitmap = new Bitmap(800, 500);
