@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using System.Threading;
-using Quantower.API.Client.Models;
+using HistoryGateway.Client.Models;
 using ZalteVik;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
