@@ -25,7 +25,7 @@ namespace TDAmeritradeVendor.Properties
         internal static string CHECKED9 => "{CHECKED9}";
         internal static string CMES => "{CMES}";
         internal static string COMPANY => "{COMPANY}";
-        internal static string CRCEV_ => "{CRCEV_}";
+        internal const string CRCEV_ = "{CRCEV_}";
         internal static string DERY => "{DERY}";
         internal static string DUPLICATIT => "{DUPLICATIT}";
         internal static string DYMN => "{DYMN}";

@@ -34,6 +34,13 @@ namespace TDAmeritradeVendor
         private string[] ExchangeContainment => _exchangeName;
         private HashSet<string> SessionKeys => _futureSessions;
 
+        // .9's handler keeps the content of the command's reply it waits for; Connect waits for the login reply.
+        private ResponceContent _callResponce
+        {
+            get => _loginResponse;
+            set => _loginResponse = value;
+        }
+
         private bool 낯냒
         {
             get => _connectionLost;
@@ -42,7 +49,6 @@ namespace TDAmeritradeVendor
 
         private readonly HashSet<string> skippedOrders = new();
         private readonly HashSet<string> unknownExchanges = new();
-        private readonly System.Collections.Concurrent.BlockingCollection<SocketMessage> incomingMessages = new();
 
         // --- helpers under other names ---
         private static void FillSymbolInfo(MessageSymbolInfo messageSymbol, AmeritradeInstrument instrument) => fill(messageSymbol, instrument);
@@ -99,12 +105,14 @@ namespace TDAmeritradeVendor
         }
 
         // --- streamer services and fields (the names the .7 handlers read) ---
-        private static string GetLevelsService(string assetType) => assetType == Constants.AssetTypeFuture ? "LEVELONE_FUTURES" : "LEVELONE_QUOTES";
+        private static string GetLevelsService(string assetType) => assetType == Constants.AssetTypeFuture ? LEVELONE_FUTURES_SERVICE : QUOTE_SERVICE;
         private static string[] GetLevelsFields(string assetType) => ["symbol", "BID", "ASK", "BID_SIZE", "ASK_SIZE"];
         private static string[] GetLastFields(string assetType) => ["OPEN_PRICE", "HIGH_PRICE", "LOW_PRICE", "CLOSE_PRICE"];
         private static Func<string, string> SortFields() => f => f == "symbol" ? string.Empty : f;
-        private static string GetBooksService(string assetType) => assetType == Constants.AssetTypeFuture ? "FUTURES_BOOK" : "LISTED_BOOK";
-        private static string GetQuotesService(AmeritradeInstrument instrument) => instrument.exchange == "NASDAQ" ? "NASDAQ_BOOK" : GetBooksService(instrument.assetType);
+        // Last: time and sales, which .9's handler hands to UpdateLast; Level2: the book, handed to UpdateDOM.
+        private static string GetBooksService(string assetType) => assetType == Constants.AssetTypeFuture ? TIMESALE_FUTURES_SERVICE : TIMESALE_EQUITY_SERVICE;
+        private static string GetQuotesService(AmeritradeInstrument instrument) =>
+            instrument.exchange == "NASDAQ" ? NASDAQ_BOOK_SERVICE : instrument.assetType == Constants.AssetTypeFuture ? FUTURES_BOOK_SERVICE : LISTED_BOOK_SERVICE;
 
         /// <summary>One book level (price "0", size "1") as a level-2 quote whose id is its price.</summary>
         private static IEnumerable<Level2Quote> SelectDomQuotes(JToken level, string symbol, DateTime time, QuotePriceType priceType)
@@ -133,26 +141,6 @@ namespace TDAmeritradeVendor
 
         // --- the streamer socket's handlers and the background loops OnConnected starts ---
 
-        /// <summary>
-        /// Login replies are taken at once (Connect waits for them before the loops start); everything else is queued
-        /// for ProcessIncomingMessages.
-        /// </summary>
-        private void OnWebSocketMessageReceived(object sender, MessageReceivedEventArgs e)
-        {
-            try
-            {
-                var message = JsonConvert.DeserializeObject<SocketMessage>(e.Message);
-                if (message == null) return;
-                var login = message.response?.FirstOrDefault(r => r.command == a.metodsAndReqsNames.login);
-                if (login != null) _loginResponse = login.content ?? new ResponceContent();
-                incomingMessages.Add(message);
-            }
-            catch (Exception ex)
-            {
-                Core.Instance.Loggers.Log(ex, nameof(OnWebSocketMessageReceived));
-            }
-        }
-
         private void OnWebSocketError(object sender, SuperSocket.ClientEngine.ErrorEventArgs e)
         {
             Core.Instance.Loggers.Log(e.Exception, nameof(OnWebSocketError));
@@ -163,35 +151,8 @@ namespace TDAmeritradeVendor
             _connectionLost = true;
         }
 
-        /// <summary>Hands each streamed entry to the handler named after its service and command.</summary>
-        private Task ProcessIncomingMessages(CancellationToken token) => Task.Run(() =>
-        {
-            try
-            {
-                foreach (var message in incomingMessages.GetConsumingEnumerable(token))
-                {
-                    foreach (var data in (message.data ?? []).Concat(message.snapshot ?? []))
-                        foreach (var item in data.content ?? new JArray())
-                            Dispatch(data.service, data.command, item);
-                }
-            }
-            catch (OperationCanceledException)
-            {
-            }
-        }, token);
-
-        private void Dispatch(string service, string command, JToken item)
-        {
-            switch (service, command)
-            {
-                case ("LEVELONE_QUOTES", "SUBS"): LEVELONE_QUOTES__SUBS(item); break;
-                case ("LEVELONE_FUTURES", "SUBS"): LEVELONE_FUTURES__SUBS(item); break;
-                case ("CHART_HISTORY_FUTURES", "GET"): CHART_HISTORY_FUTURES__GET(item); break;
-                default:
-                    if (service == Resources.CRCEV_) ProcessAccountActivity(item);
-                    break;
-            }
-        }
+        /// <summary>Nothing is queued: the streamer socket's messages are handled as they arrive (WebSocket4Net_MessageReceived).</summary>
+        private Task ProcessIncomingMessages(CancellationToken token) => Task.CompletedTask;
 
         /// <summary>Polls positions while connected (the account-activity stream brings order and fill changes).</summary>
         private Task ProcessSubscriptions(CancellationToken token) => Task.Run(() =>

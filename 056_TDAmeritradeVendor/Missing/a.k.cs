@@ -135,6 +135,6 @@ namespace a
     internal static class metodsAndReqsNames
     {
         internal static string admin => "{admin}";
-        internal static string login => "{login}";
+        internal const string login = "{login}";
     }
 }

@@ -103,7 +103,7 @@ namespace TDAmeritradeVendor
                 Path = Resources.WSS_astTDAalgoTD_ameritrad,
             };
             _webSocket = new WebSocket(uriBuilder.Uri.ToString(), Resources.E, null, null, Resources.E, Resources.E);
-            _webSocket.MessageReceived += OnWebSocketMessageReceived;
+            _webSocket.MessageReceived += WebSocket4Net_MessageReceived;
             _webSocket.Error += OnWebSocketError;
             _webSocket.Closed += OnWebSocketClosed;
             _webSocket.Open();
@@ -216,7 +216,7 @@ namespace TDAmeritradeVendor
             {
                 // Handlers are removed before Close so the Closed event raised by closing is not
                 // handled as a lost connection.
-                _webSocket.MessageReceived -= OnWebSocketMessageReceived;
+                _webSocket.MessageReceived -= WebSocket4Net_MessageReceived;
                 _webSocket.Error -= OnWebSocketError;
                 _webSocket.Closed -= OnWebSocketClosed;
                 _webSocket.Close();

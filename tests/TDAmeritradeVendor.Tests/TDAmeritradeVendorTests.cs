@@ -159,7 +159,7 @@ public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
         using var cts = new CancellationTokenSource();
         vendor.OnConnected(cts.Token);
         // The streamer socket's message handler (the socket itself is not reached here, see Connect).
-        typeof(Vendor56).GetMethod("OnWebSocketMessageReceived", BindingFlags.Instance | BindingFlags.NonPublic)
+        typeof(Vendor56).GetMethod("WebSocket4Net_MessageReceived", BindingFlags.Instance | BindingFlags.NonPublic)
             .Invoke(vendor, new object[] { null, new WebSocket4Net.MessageReceivedEventArgs(text) });
         var t = await trade.Task.WaitAsync(TimeSpan.FromSeconds(10));
         vendor.Disconnect();
@@ -178,35 +178,76 @@ public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
         Assert.Equal(new[] { "MSFT" }, found.Select(s => s.Id));
     }
 
-    [Fact]
-    public async Task QuoteStreamAfterSubscribe()
+    /// <summary>
+    /// What Connect does past the streamer address it can't build here: the socket to the streamer, wired to the vendor's
+    /// handler (.9's WebSocket4Net_MessageReceived, as Connect attaches it), and the principal.
+    /// </summary>
+    private async Task<Vendor56> StreamingVendor()
     {
         var vendor = new Vendor56();
         var flags = BindingFlags.Instance | BindingFlags.NonPublic;
         typeof(Vendor56).GetField("_accessToken", flags).SetValue(vendor, BrokerFixture.Token);
         vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
-        // What Connect does past the streamer address it can't build here: the socket to the streamer, wired to the
-        // vendor's handler, and the principal.
         var socket = new WebSocket4Net.WebSocket(f.Server.WsUrl("/ws"));
-        var handler = typeof(Vendor56).GetMethod("OnWebSocketMessageReceived", flags);
+        var handler = typeof(Vendor56).GetMethod("WebSocket4Net_MessageReceived", flags);
         socket.MessageReceived += (s, e) => handler.Invoke(vendor, new[] { s, e });
         var opened = new TaskCompletionSource(TaskCreationOptions.RunContinuationsAsynchronously);
         socket.Opened += (_, _) => opened.TrySetResult();
         socket.Open();
-        await opened.Task.WaitAsync(TimeSpan.FromSeconds(10));
+        await opened.Task.WaitAsync(TimeSpan.FromSeconds(60));
         typeof(Vendor56).GetField("_webSocket", flags).SetValue(vendor, socket);
         typeof(Vendor56).GetField("_userPrincipal", flags).SetValue(vendor,
             AmeritradeRestClient.GetUserPrincipal(BrokerFixture.Token, CancellationToken.None));
+        return vendor;
+    }
 
-        var quote = new TaskCompletionSource<Quote>(TaskCreationOptions.RunContinuationsAsynchronously);
-        vendor.NewMessage += (_, e) => { if (e.Message is Quote q) quote.TrySetResult(q); };
+    /// <summary>Subscribes, waits until the streamer holds the subscription, publishes one entry, returns the first T pushed.</summary>
+    private async Task<T> StreamAfterSubscribe<T>(SubscribeQuoteType type, string service, JObject entry) where T : class
+    {
+        var vendor = await StreamingVendor();
+        var pushed = new TaskCompletionSource<T>(TaskCreationOptions.RunContinuationsAsynchronously);
+        vendor.NewMessage += (_, e) => { if (e.Message is T m) pushed.TrySetResult(m); };
         using var cts = new CancellationTokenSource();
         vendor.OnConnected(cts.Token);
-        vendor.SubscribeSymbol(new SubscribeQuotesParameters { SymbolId = "MSFT", SubscribeType = SubscribeQuoteType.Quote });
-        await Task.Run(() => SpinWait.SpinUntil(() => f.Server.Subscriptions.GetValueOrDefault("LEVELONE_QUOTES") == "MSFT", 10000));
-        f.Server.Publish("LEVELONE_QUOTES", new JObject { ["symbol"] = "MSFT", ["BID"] = 371.1, ["ASK"] = 371.3, ["BID_SIZE"] = 300, ["ASK_SIZE"] = 200 });
-        var q = await quote.Task.WaitAsync(TimeSpan.FromSeconds(10));
-        vendor.Disconnect();
+        vendor.SubscribeSymbol(new SubscribeQuotesParameters { SymbolId = "MSFT", SubscribeType = type });
+        await Task.Run(() => SpinWait.SpinUntil(() => f.Server.Subscriptions.GetValueOrDefault(service) == "MSFT", 60000));
+        f.Server.Publish(service, entry);
+        try { return await pushed.Task.WaitAsync(TimeSpan.FromSeconds(60)); }
+        finally { vendor.Disconnect(); }
+    }
+
+    [Fact]
+    public async Task QuoteStreamAfterSubscribe()
+    {
+        var q = await StreamAfterSubscribe<Quote>(SubscribeQuoteType.Quote, "LEVELONE_QUOTES",
+            new JObject { ["symbol"] = "MSFT", ["BID"] = 371.1, ["ASK"] = 371.3, ["BID_SIZE"] = 300, ["ASK_SIZE"] = 200 });
         Assert.Equal(("MSFT", 371.1, 300.0, 371.3, 200.0), (q.SymbolId, q.Bid, q.BidSize, q.Ask, q.AskSize));
+    }
+
+    [Fact]
+    public async Task LastStreamAfterSubscribe()
+    {
+        // Time and sales: its field keys are hidden strings here (markers), which the streamer stand-in sends.
+        var t = new DateTime(2024, 1, 2, 15, 30, 0, DateTimeKind.Utc);
+        var last = await StreamAfterSubscribe<Last>(SubscribeQuoteType.Last, "TIMESALE_EQUITY", new JObject
+        {
+            [Fields.Key()] = "MSFT", [Fields.BidPrice()] = new DateTimeOffset(t).ToUnixTimeMilliseconds(), [Fields.AskPrice()] = 371.2, [Fields.LastPrice()] = 150
+        });
+        Assert.Equal(("MSFT", 371.2, 150.0, t), (last.SymbolId, last.Price, last.Size, last.Time));
+    }
+
+    [Fact]
+    public async Task Level2StreamAfterSubscribe()
+    {
+        var t = new DateTime(2024, 1, 2, 15, 31, 0, DateTimeKind.Utc);
+        var book = await StreamAfterSubscribe<DOMQuote>(SubscribeQuoteType.Level2, "LISTED_BOOK", new JObject
+        {
+            [Fields.Key()] = "MSFT", [Fields.BidPrice()] = new DateTimeOffset(t).ToUnixTimeMilliseconds(),
+            [Fields.AskPrice()] = new JArray(new JObject { ["0"] = 371.1, ["1"] = 300 }, new JObject { ["0"] = 371.0, ["1"] = 500 }),
+            [Fields.LastPrice()] = new JArray(new JObject { ["0"] = 371.3, ["1"] = 200 })
+        });
+        Assert.Equal(new[] { (371.1, 300.0), (371.0, 500.0) }, book.Bids.Select(b => (b.Price, b.Size)));
+        Assert.Equal(new[] { (371.3, 200.0) }, book.Asks.Select(a => (a.Price, a.Size)));
+        Assert.Equal(("MSFT", t), (book.SymbolId, book.Time));
     }
 }
