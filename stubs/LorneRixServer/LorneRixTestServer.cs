@@ -482,7 +482,7 @@ public sealed class LorneRixTestServer : IDisposable
                 head.Add((byte)b);
                 last4 = (last4 << 8) | (byte)b;
             }
-            var lines = Encoding.ASCII.GetString(head.ToArray()).Split("\r\n", StringSplitOptions.RemoveEmptyEntries);
+            var lines = Encoding.UTF8.GetString(head.ToArray()).Split("\r\n", StringSplitOptions.RemoveEmptyEntries);
             var target = lines[0].Split(' ')[1];
             var headers = lines.Skip(1).Where(l => l.Contains(':')).ToDictionary(l => l[..l.IndexOf(':')].Trim().ToLowerInvariant(), l => l[(l.IndexOf(':') + 1)..].Trim());
             var path = target.Split('?')[0];
@@ -493,7 +493,9 @@ public sealed class LorneRixTestServer : IDisposable
             if (headers.TryGetValue("upgrade", out var upgrade) && upgrade.Equals("websocket", StringComparison.OrdinalIgnoreCase))
             {
                 var accept = Convert.ToBase64String(SHA1.HashData(Encoding.ASCII.GetBytes(headers["sec-websocket-key"] + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")));
-                stream.Write(Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\nSec-WebSocket-Accept: " + accept + "\r\n\r\n"));
+                // The broker answers the subprotocol the client asks for (the vendor's socket names one).
+                var protocol = headers.TryGetValue("sec-websocket-protocol", out var requested) ? "\r\nSec-WebSocket-Protocol: " + requested : string.Empty;
+                stream.Write(Encoding.UTF8.GetBytes("HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\nSec-WebSocket-Accept: " + accept + protocol + "\r\n\r\n"));
                 var session = new Session { Socket = WebSocket.CreateFromStream(stream, new WebSocketCreationOptions { IsServer = true, KeepAliveInterval = TimeSpan.Zero }) };
                 sessions[session] = 0;
                 var buffer = new byte[64 * 1024];

@@ -1,7 +1,6 @@
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.Net.Http.Headers;
-using System.Net.WebSockets;
 using Google.Protobuf;
 using Google.Protobuf.WellKnownTypes;
 using LorneRix.API.REST.Contracts;
@@ -28,20 +27,16 @@ namespace LorneRix;
 internal class ValvatixClient
 {
     private const int TimeoutSeconds = 30;
-    private static readonly TimeSpan HeartbeatInterval = TimeSpan.FromSeconds(20);
 
     private readonly string prefix;
     private readonly string username;
     private readonly string password;
     private readonly ValvatixEnvironment environment;
-    private readonly object sendLock = new();
     private readonly ConcurrentDictionary<string, TaskCompletionSource<ServerMessage>> pending = new();
     private readonly ConcurrentDictionary<string, ValvatixSymbol> symbolsByMarketId = new();
     private readonly ConcurrentDictionary<string, Subscription> subscriptions = new();
 
-    private ClientWebSocket socket;
-    private CancellationTokenSource socketCts;
-    private Timer heartbeatTimer;
+    private 낷.T4WebsocketClient socket;
     private HttpClient http;
     private string userId;
     private volatile bool marketDataOn;
@@ -91,20 +86,13 @@ internal class ValvatixClient
             return false;
         }
 
-        try
+        // The part's own socket: protobuf envelopes over WebSocket4Net, a heartbeat every 20 s once open.
+        socket = new 낷.T4WebsocketClient(settings.WSEndpoint);
+        socket.MessageReceived += OnMessage;
+        socket.ConnectionClosed = _ => NeedToDisconnect = true;
+        if (!socket.Connect(token, out error))
         {
-            socket = new ClientWebSocket();
-            socketCts = new CancellationTokenSource();
-            using (var connectCts = CancellationTokenSource.CreateLinkedTokenSource(token))
-            {
-                connectCts.CancelAfter(TimeSpan.FromSeconds(TimeoutSeconds));
-                socket.ConnectAsync(new Uri(settings.WSEndpoint), connectCts.Token).GetAwaiter().GetResult();
-            }
-            _ = Task.Run(ReceiveLoop);
-        }
-        catch (Exception ex)
-        {
-            error = ex.Message;
+            error ??= "The server did not open the connection";
             return false;
         }
 
@@ -138,21 +126,15 @@ internal class ValvatixClient
         http = new HttpClient { BaseAddress = new Uri(settings.RESTEndpoint.TrimEnd('/') + "/"), Timeout = TimeSpan.FromSeconds(TimeoutSeconds) };
         http.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", authToken.Token);
 
-        if (!Send(new AccountSubscribe { Subscribe = 1, SubscribeAllAccounts = true }, out error))
-            return false;
-
-        heartbeatTimer = new Timer(_ => Send(new Heartbeat { Timestamp = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() }, out var _), null, HeartbeatInterval, HeartbeatInterval);
-        return true;
+        return Send(new AccountSubscribe { Subscribe = 1, SubscribeAllAccounts = true }, out error);
     }
 
     /// <summary>Closes the socket and stops the heartbeat.</summary>
     public void Close()
     {
-        heartbeatTimer?.Dispose();
         try
         {
-            socketCts?.Cancel();
-            socket?.Abort();
+            socket?.Disconnect();
         }
         catch (Exception) { }
     }
@@ -185,24 +167,14 @@ internal class ValvatixClient
 
     private bool Send(IMessage message, out string error)
     {
-        error = null;
-        var clientMessage = ValvatixWebsocketMessageHelper.CreateClientMessage(message);
-        if (clientMessage is null)
-        {
-            error = "Unsupported message " + message?.GetType().Name;
-            return false;
-        }
-        if (socket is null || socket.State != WebSocketState.Open)
+        if (socket is null || socket.State != WebSocket4Net.WebSocketState.Open)
         {
             error = "Not connected";
             return false;
         }
         try
         {
-            var bytes = clientMessage.ToByteArray();
-            lock (sendLock)
-                socket.SendAsync(bytes, WebSocketMessageType.Binary, true, CancellationToken.None).GetAwaiter().GetResult();
-            return true;
+            return socket.Send(message, out error);
         }
         catch (Exception ex)
         {
@@ -211,44 +183,10 @@ internal class ValvatixClient
         }
     }
 
-    private async Task ReceiveLoop()
+    private void OnMessage(ServerMessage message)
     {
-        var buffer = new byte[64 * 1024];
-        try
-        {
-            while (socket.State == WebSocketState.Open)
-            {
-                using var ms = new MemoryStream();
-                WebSocketReceiveResult result;
-                do
-                {
-                    result = await socket.ReceiveAsync(buffer, socketCts.Token);
-                    if (result.MessageType == WebSocketMessageType.Close)
-                    {
-                        NeedToDisconnect = true;
-                        return;
-                    }
-                    ms.Write(buffer, 0, result.Count);
-                }
-                while (!result.EndOfMessage);
-
-                ServerMessage message;
-                try { message = ServerMessage.Parser.ParseFrom(ms.ToArray()); }
-                catch (InvalidProtocolBufferException ex)
-                {
-                    Core.Instance.Loggers.Log(ex);
-                    continue;
-                }
-
-                try { Dispatch(message); }
-                catch (Exception ex) { Core.Instance.Loggers.Log(ex); }
-            }
-        }
-        catch (Exception)
-        {
-            // socket closed or aborted
-        }
-        NeedToDisconnect = true;
+        try { Dispatch(message); }
+        catch (Exception ex) { Core.Instance.Loggers.Log(ex); }
     }
 
     private void Dispatch(ServerMessage message)
