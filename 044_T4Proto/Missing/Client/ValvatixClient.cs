@@ -20,7 +20,7 @@ namespace LorneRix;
 
 /// <summary>
 /// The broker client the vendor drives (absent from the repository; written from its calls in LorneRix.cs). The
-/// WebSocket carries the part's protobuf envelopes (ClientMessage out, ServerMessage in, a heartbeat every 20 s):
+/// WebSocket (the part's T4WebsocketClient) carries its protobuf envelopes (ClientMessage out, ServerMessage in, a heartbeat every 20 s):
 /// login, the REST token, account, position and order streams, market depth and trades, order submit/revise/pull.
 /// The REST part serves exchanges, market search and definitions, bars and trade history with the token.
 /// </summary>
@@ -464,12 +464,6 @@ internal class ValvatixClient
 
     #region REST
 
-    private sealed class BarChartResponse
-    {
-        [JsonProperty("bars")]
-        public Candle[] Bars { get; set; }
-    }
-
     private T Get<T>(string pathAndQuery, CancellationToken token, out string error) where T : class
     {
         error = null;
@@ -532,8 +526,8 @@ internal class ValvatixClient
     public IEnumerable<Candle> GetCandles(ValvatixSymbol symbol, DateTime fromCst, DateTime toCst, HistoryAggregation aggregation, CancellationToken token, out string error)
     {
         var period = aggregation.GetPeriod;
-        var response = Get<BarChartResponse>($"chart/barchart?{MarketQuery(symbol)}&barPeriod={period.BasePeriod}&barInterval={period.PeriodMultiplier}&tradeDateStart={D(fromCst)}&tradeDateEnd={D(toCst)}", token, out error);
-        return response?.Bars;
+        var response = Get<낷.ChartResponse>($"chart/barchart?{MarketQuery(symbol)}&barPeriod={period.BasePeriod}&barInterval={period.PeriodMultiplier}&tradeDateStart={D(fromCst)}&tradeDateEnd={D(toCst)}", token, out error);
+        return response?.bars;
     }
 
     #endregion
