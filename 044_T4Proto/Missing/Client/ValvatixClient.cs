@@ -59,9 +59,10 @@ internal class ValvatixClient
         this.environment = environment;
     }
 
-    public ValvatixProvider<ValvatixAccountSummary> AccountsProvider { get; } = new();
-    public ValvatixProvider<ValvatixPosition> PositionsProvider { get; } = new();
-    public ValvatixProvider<ValvatixOrderResponse> OrdersProvider { get; } = new();
+    // The part's keyed stores (src/_/DictionaryStorage.cs): a later item under the same id replaces the earlier one.
+    public 낷.DictionaryStorage<ValvatixAccountSummary> AccountsProvider { get; } = new();
+    public 낷.DictionaryStorage<ValvatixPosition> PositionsProvider { get; } = new();
+    public 낷.DictionaryStorage<ValvatixOrderResponse> OrdersProvider { get; } = new();
 
     /// <summary>True once the socket has closed or failed after a successful login.</summary>
     public bool NeedToDisconnect { get; private set; }
@@ -201,21 +202,23 @@ internal class ValvatixClient
                 break;
             case ServerMessage.PayloadOneofCase.AccountDetails:
                 {
-                    var account = AccountsProvider.GetOrAdd(message.AccountDetails.AccountId, _ => new ValvatixAccountSummary());
+                    if (!AccountsProvider.낿(message.AccountDetails.AccountId, out var account))
+                        AccountsProvider.낿(message.AccountDetails.AccountId, account = new ValvatixAccountSummary());
                     account.Update(message.AccountDetails);
                     accountHandlers?.Invoke(account);
                     break;
                 }
             case ServerMessage.PayloadOneofCase.AccountUpdate:
                 {
-                    var account = AccountsProvider.GetOrAdd(message.AccountUpdate.AccountId, _ => new ValvatixAccountSummary());
+                    if (!AccountsProvider.낿(message.AccountUpdate.AccountId, out var account))
+                        AccountsProvider.낿(message.AccountUpdate.AccountId, account = new ValvatixAccountSummary());
                     account.Update(message.AccountUpdate);
                     accountHandlers?.Invoke(account);
                     break;
                 }
             case ServerMessage.PayloadOneofCase.AccountProfit:
                 {
-                    if (AccountsProvider.Get(message.AccountProfit.AccountId, out var account))
+                    if (AccountsProvider.낿(message.AccountProfit.AccountId, out var account))
                     {
                         account.Update(message.AccountProfit);
                         accountHandlers?.Invoke(account);
@@ -268,7 +271,7 @@ internal class ValvatixClient
             OpenTime = ValvatixTimeUtil.ProtobufTimestampToUTC(position.Time),
             UPL = position.Upl
         };
-        PositionsProvider.Set(item.PositionId, item);
+        PositionsProvider.낿(item.PositionId, item);
         positionHandlers?.Invoke(item);
     }
 
@@ -295,7 +298,7 @@ internal class ValvatixClient
             StopLoss = ValvatixConverters.ToPrice(update.StopLossOffset),
             OrdersGroupId = update.ParentUniqueId
         };
-        OrdersProvider.Set(order.OrderId, order);
+        OrdersProvider.낿(order.OrderId, order);
         orderHandlers?.Invoke(order);
     }
 

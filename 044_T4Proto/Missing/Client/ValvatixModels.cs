@@ -1,4 +1,3 @@
-using System.Collections.Concurrent;
 using LorneRix.API.REST.Contracts;
 using T4Proto.V1.Market;
 using TradingPlatform.BusinessLayer;
@@ -98,17 +97,3 @@ internal delegate void ValvatixLevel2Handler(ValvatixSymbol symbol, MarketDepth 
 
 /// <summary>Whole-book snapshots of a market (the first depth message of a subscription).</summary>
 internal delegate void ValvatixDomHandler(ValvatixSymbol symbol, MarketDepth depth);
-
-/// <summary>Items of one kind the account stream keeps, by id.</summary>
-internal class ValvatixProvider<T>
-{
-    private readonly ConcurrentDictionary<string, T> items = new();
-
-    public bool Get(string id, out T item) => items.TryGetValue(id ?? string.Empty, out item);
-
-    public IList<T> GetAll() => items.Values.ToList();
-
-    internal T GetOrAdd(string id, Func<string, T> create) => items.GetOrAdd(id, create);
-
-    internal void Set(string id, T item) => items[id] = item;
-}

@@ -1,0 +1,14 @@
+// Written for 044 from src/_'s DictionaryStorage and OrderStorage, which implement it: the part's keyed store of the
+// items its account stream keeps (find by id, put, take out, list).
+namespace 낷;
+
+internal interface 낷냭<T0>
+{
+    bool 낿(string key, out T0 item);
+
+    void 낿(string key, T0 item);
+
+    bool 낒(string key, out T0 item);
+
+    System.Collections.Generic.IList<T0> 낿();
+}
