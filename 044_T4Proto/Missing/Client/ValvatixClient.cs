@@ -1,7 +1,6 @@
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.Net.Http.Headers;
-using System.Net.WebSockets;
 using Google.Protobuf;
 using Google.Protobuf.WellKnownTypes;
 using LorneRix.API.REST.Contracts;
@@ -21,27 +20,23 @@ namespace LorneRix;
 
 /// <summary>
 /// The broker client the vendor drives (absent from the repository; written from its calls in LorneRix.cs). The
-/// WebSocket carries the part's protobuf envelopes (ClientMessage out, ServerMessage in, a heartbeat every 20 s):
+/// WebSocket (the part's T4WebsocketClient) carries its protobuf envelopes (ClientMessage out, ServerMessage in, a heartbeat every 20 s):
 /// login, the REST token, account, position and order streams, market depth and trades, order submit/revise/pull.
 /// The REST part serves exchanges, market search and definitions, bars and trade history with the token.
 /// </summary>
 internal class ValvatixClient
 {
     private const int TimeoutSeconds = 30;
-    private static readonly TimeSpan HeartbeatInterval = TimeSpan.FromSeconds(20);
 
     private readonly string prefix;
     private readonly string username;
     private readonly string password;
     private readonly ValvatixEnvironment environment;
-    private readonly object sendLock = new();
     private readonly ConcurrentDictionary<string, TaskCompletionSource<ServerMessage>> pending = new();
     private readonly ConcurrentDictionary<string, ValvatixSymbol> symbolsByMarketId = new();
     private readonly ConcurrentDictionary<string, Subscription> subscriptions = new();
 
-    private ClientWebSocket socket;
-    private CancellationTokenSource socketCts;
-    private Timer heartbeatTimer;
+    private 낷.T4WebsocketClient socket;
     private HttpClient http;
     private string userId;
     private volatile bool marketDataOn;
@@ -64,9 +59,10 @@ internal class ValvatixClient
         this.environment = environment;
     }
 
-    public ValvatixProvider<ValvatixAccountSummary> AccountsProvider { get; } = new();
-    public ValvatixProvider<ValvatixPosition> PositionsProvider { get; } = new();
-    public ValvatixProvider<ValvatixOrderResponse> OrdersProvider { get; } = new();
+    // The part's keyed stores (src/_/DictionaryStorage.cs): a later item under the same id replaces the earlier one.
+    public 낷.DictionaryStorage<ValvatixAccountSummary> AccountsProvider { get; } = new();
+    public 낷.DictionaryStorage<ValvatixPosition> PositionsProvider { get; } = new();
+    public 낷.DictionaryStorage<ValvatixOrderResponse> OrdersProvider { get; } = new();
 
     /// <summary>True once the socket has closed or failed after a successful login.</summary>
     public bool NeedToDisconnect { get; private set; }
@@ -91,20 +87,13 @@ internal class ValvatixClient
             return false;
         }
 
-        try
+        // The part's own socket: protobuf envelopes over WebSocket4Net, a heartbeat every 20 s once open.
+        socket = new 낷.T4WebsocketClient(settings.WSEndpoint);
+        socket.MessageReceived += OnMessage;
+        socket.ConnectionClosed = _ => NeedToDisconnect = true;
+        if (!socket.Connect(token, out error))
         {
-            socket = new ClientWebSocket();
-            socketCts = new CancellationTokenSource();
-            using (var connectCts = CancellationTokenSource.CreateLinkedTokenSource(token))
-            {
-                connectCts.CancelAfter(TimeSpan.FromSeconds(TimeoutSeconds));
-                socket.ConnectAsync(new Uri(settings.WSEndpoint), connectCts.Token).GetAwaiter().GetResult();
-            }
-            _ = Task.Run(ReceiveLoop);
-        }
-        catch (Exception ex)
-        {
-            error = ex.Message;
+            error ??= "The server did not open the connection";
             return false;
         }
 
@@ -138,21 +127,15 @@ internal class ValvatixClient
         http = new HttpClient { BaseAddress = new Uri(settings.RESTEndpoint.TrimEnd('/') + "/"), Timeout = TimeSpan.FromSeconds(TimeoutSeconds) };
         http.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", authToken.Token);
 
-        if (!Send(new AccountSubscribe { Subscribe = 1, SubscribeAllAccounts = true }, out error))
-            return false;
-
-        heartbeatTimer = new Timer(_ => Send(new Heartbeat { Timestamp = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() }, out var _), null, HeartbeatInterval, HeartbeatInterval);
-        return true;
+        return Send(new AccountSubscribe { Subscribe = 1, SubscribeAllAccounts = true }, out error);
     }
 
     /// <summary>Closes the socket and stops the heartbeat.</summary>
     public void Close()
     {
-        heartbeatTimer?.Dispose();
         try
         {
-            socketCts?.Cancel();
-            socket?.Abort();
+            socket?.Disconnect();
         }
         catch (Exception) { }
     }
@@ -185,24 +168,14 @@ internal class ValvatixClient
 
     private bool Send(IMessage message, out string error)
     {
-        error = null;
-        var clientMessage = ValvatixWebsocketMessageHelper.CreateClientMessage(message);
-        if (clientMessage is null)
-        {
-            error = "Unsupported message " + message?.GetType().Name;
-            return false;
-        }
-        if (socket is null || socket.State != WebSocketState.Open)
+        if (socket is null || socket.State != WebSocket4Net.WebSocketState.Open)
         {
             error = "Not connected";
             return false;
         }
         try
         {
-            var bytes = clientMessage.ToByteArray();
-            lock (sendLock)
-                socket.SendAsync(bytes, WebSocketMessageType.Binary, true, CancellationToken.None).GetAwaiter().GetResult();
-            return true;
+            return socket.Send(message, out error);
         }
         catch (Exception ex)
         {
@@ -211,44 +184,10 @@ internal class ValvatixClient
         }
     }
 
-    private async Task ReceiveLoop()
+    private void OnMessage(ServerMessage message)
     {
-        var buffer = new byte[64 * 1024];
-        try
-        {
-            while (socket.State == WebSocketState.Open)
-            {
-                using var ms = new MemoryStream();
-                WebSocketReceiveResult result;
-                do
-                {
-                    result = await socket.ReceiveAsync(buffer, socketCts.Token);
-                    if (result.MessageType == WebSocketMessageType.Close)
-                    {
-                        NeedToDisconnect = true;
-                        return;
-                    }
-                    ms.Write(buffer, 0, result.Count);
-                }
-                while (!result.EndOfMessage);
-
-                ServerMessage message;
-                try { message = ServerMessage.Parser.ParseFrom(ms.ToArray()); }
-                catch (InvalidProtocolBufferException ex)
-                {
-                    Core.Instance.Loggers.Log(ex);
-                    continue;
-                }
-
-                try { Dispatch(message); }
-                catch (Exception ex) { Core.Instance.Loggers.Log(ex); }
-            }
-        }
-        catch (Exception)
-        {
-            // socket closed or aborted
-        }
-        NeedToDisconnect = true;
+        try { Dispatch(message); }
+        catch (Exception ex) { Core.Instance.Loggers.Log(ex); }
     }
 
     private void Dispatch(ServerMessage message)
@@ -263,21 +202,23 @@ internal class ValvatixClient
                 break;
             case ServerMessage.PayloadOneofCase.AccountDetails:
                 {
-                    var account = AccountsProvider.GetOrAdd(message.AccountDetails.AccountId, _ => new ValvatixAccountSummary());
+                    if (!AccountsProvider.낿(message.AccountDetails.AccountId, out var account))
+                        AccountsProvider.낿(message.AccountDetails.AccountId, account = new ValvatixAccountSummary());
                     account.Update(message.AccountDetails);
                     accountHandlers?.Invoke(account);
                     break;
                 }
             case ServerMessage.PayloadOneofCase.AccountUpdate:
                 {
-                    var account = AccountsProvider.GetOrAdd(message.AccountUpdate.AccountId, _ => new ValvatixAccountSummary());
+                    if (!AccountsProvider.낿(message.AccountUpdate.AccountId, out var account))
+                        AccountsProvider.낿(message.AccountUpdate.AccountId, account = new ValvatixAccountSummary());
                     account.Update(message.AccountUpdate);
                     accountHandlers?.Invoke(account);
                     break;
                 }
             case ServerMessage.PayloadOneofCase.AccountProfit:
                 {
-                    if (AccountsProvider.Get(message.AccountProfit.AccountId, out var account))
+                    if (AccountsProvider.낿(message.AccountProfit.AccountId, out var account))
                     {
                         account.Update(message.AccountProfit);
                         accountHandlers?.Invoke(account);
@@ -330,7 +271,7 @@ internal class ValvatixClient
             OpenTime = ValvatixTimeUtil.ProtobufTimestampToUTC(position.Time),
             UPL = position.Upl
         };
-        PositionsProvider.Set(item.PositionId, item);
+        PositionsProvider.낿(item.PositionId, item);
         positionHandlers?.Invoke(item);
     }
 
@@ -357,7 +298,7 @@ internal class ValvatixClient
             StopLoss = ValvatixConverters.ToPrice(update.StopLossOffset),
             OrdersGroupId = update.ParentUniqueId
         };
-        OrdersProvider.Set(order.OrderId, order);
+        OrdersProvider.낿(order.OrderId, order);
         orderHandlers?.Invoke(order);
     }
 
@@ -526,12 +467,6 @@ internal class ValvatixClient
 
     #region REST
 
-    private sealed class BarChartResponse
-    {
-        [JsonProperty("bars")]
-        public Candle[] Bars { get; set; }
-    }
-
     private T Get<T>(string pathAndQuery, CancellationToken token, out string error) where T : class
     {
         error = null;
@@ -594,8 +529,8 @@ internal class ValvatixClient
     public IEnumerable<Candle> GetCandles(ValvatixSymbol symbol, DateTime fromCst, DateTime toCst, HistoryAggregation aggregation, CancellationToken token, out string error)
     {
         var period = aggregation.GetPeriod;
-        var response = Get<BarChartResponse>($"chart/barchart?{MarketQuery(symbol)}&barPeriod={period.BasePeriod}&barInterval={period.PeriodMultiplier}&tradeDateStart={D(fromCst)}&tradeDateEnd={D(toCst)}", token, out error);
-        return response?.Bars;
+        var response = Get<낷.ChartResponse>($"chart/barchart?{MarketQuery(symbol)}&barPeriod={period.BasePeriod}&barInterval={period.PeriodMultiplier}&tradeDateStart={D(fromCst)}&tradeDateEnd={D(toCst)}", token, out error);
+        return response?.bars;
     }
 
     #endregion
