@@ -1,8 +1,8 @@
 // The JSON-RPC envelope and the market-data models of the Deribit client, written from their callers
 // (DeribitWebSocketApi, 냎냃, DeribitMarketDataVendor). Field names are those of the exchange's public API; the envelope
 // keys the part reads through its hidden string table are read here through the same accessors. The error of a reply
-// is the part's JsonRpcError (alias DeribitError); the request, instrument, quote, bars, option series and book
-// are the part's Entities/Request, Entities/Instrument, Entities/QuoteMessage, API/Candles, Common/OptionsChain and
+// is the part's JsonRpcError (alias DeribitError); the request, instrument, quote, ticker, bars, option series
+// and book are the part's Entities/Request, Entities/Instrument, Entities/QuoteMessage, Entities/Ticker, API/Candles, Common/OptionsChain and
 // Common/OrderBookNotification (aliases in GlobalUsings.cs).
 using System.Runtime.Serialization;
 using Newtonsoft.Json;
@@ -146,84 +146,6 @@ namespace DeribitVendor
         public long Timestamp { get; set; }
     }
 
-    internal class DeribitTickerStats
-    {
-        [JsonProperty("high")]
-        public decimal? High24 { get; set; }
-
-        [JsonProperty("low")]
-        public decimal? Low24 { get; set; }
-
-        [JsonProperty("volume")]
-        public decimal? Volume24 { get; set; }
-
-        [JsonProperty("price_change")]
-        public decimal? PriceChange { get; set; }
-    }
-
-    internal class DeribitGreeks
-    {
-        [JsonProperty("delta")]
-        public double? Delta { get; set; }
-
-        [JsonProperty("gamma")]
-        public double? Gamma { get; set; }
-
-        [JsonProperty("rho")]
-        public double? Rho { get; set; }
-
-        [JsonProperty("theta")]
-        public double? Theta { get; set; }
-
-        [JsonProperty("vega")]
-        public double? Vega { get; set; }
-    }
-
-    internal class DeribitTicker
-    {
-        [JsonProperty("instrument_name")]
-        public string InstrumentName { get; set; }
-
-        [JsonProperty("timestamp")]
-        public long Timestamp { get; set; }
-
-        [JsonProperty("underlying_index")]
-        public string UnderlyingIndex { get; set; }
-
-        [JsonProperty("underlying_price")]
-        public decimal UnderlyingPrice { get; set; }
-
-        [JsonProperty("open_interest")]
-        public decimal OpenInterest { get; set; }
-
-        [JsonProperty("stats")]
-        public DeribitTickerStats Stats { get; set; } = new();
-
-        [JsonProperty("best_ask_price")]
-        public decimal? BestAsk { get; set; }
-
-        [JsonProperty("best_ask_amount")]
-        public decimal? BestAskAmount { get; set; }
-
-        [JsonProperty("best_bid_price")]
-        public decimal? BestBid { get; set; }
-
-        [JsonProperty("best_bid_amount")]
-        public decimal? BestBidAmount { get; set; }
-
-        [JsonProperty("last_price")]
-        public decimal? LastPrice { get; set; }
-
-        [JsonProperty("greeks")]
-        public DeribitGreeks Greeks { get; set; }
-
-        [JsonProperty("mark_iv")]
-        public double DefaultIV { get; set; }
-
-        [JsonProperty("mark_price")]
-        public decimal MarkPrice { get; set; }
-    }
-
     /// <summary>What the socket client keeps per subscribed instrument: its channels and last quote and ticker.</summary>
     internal class DeribitInstrumentState
     {
@@ -252,12 +174,13 @@ namespace DeribitVendor
                 || previous.BestBid != ticker.BestBid
                 || previous.BestAsk != ticker.BestAsk
                 || previous.OpenInterest != ticker.OpenInterest
-                || previous.DefaultIV != ticker.DefaultIV;
+                || !previous.DefaultIV.Equals(ticker.DefaultIV);
         }
     }
 }
 
-// The kind and option type the part's instrument (Entities/Instrument) reads; the part names them and holds neither.
+// The kind and option type the part's instrument (Entities/Instrument) reads, and the state, day statistics and Greeks its
+// ticker (Entities/Ticker) reads; the part names them and holds none.
 namespace DeribitVendor.Entities
 {
     [JsonConverter(typeof(StringEnumConverter))]
@@ -276,6 +199,46 @@ namespace DeribitVendor.Entities
         None,
         [EnumMember(Value = "call")] Call,
         [EnumMember(Value = "put")] Put,
+    }
+
+    [JsonConverter(typeof(StringEnumConverter))]
+    internal enum InstrumentState
+    {
+        [EnumMember(Value = "open")] Open,
+        [EnumMember(Value = "closed")] Closed,
+    }
+
+    internal class TickerStats
+    {
+        [JsonProperty("high")]
+        public decimal? High24 { get; set; }
+
+        [JsonProperty("low")]
+        public decimal? Low24 { get; set; }
+
+        [JsonProperty("volume")]
+        public decimal? Volume24 { get; set; }
+
+        [JsonProperty("price_change")]
+        public decimal? PriceChange { get; set; }
+    }
+
+    internal class Greeks
+    {
+        [JsonProperty("delta")]
+        public double? Delta { get; set; }
+
+        [JsonProperty("gamma")]
+        public double? Gamma { get; set; }
+
+        [JsonProperty("rho")]
+        public double? Rho { get; set; }
+
+        [JsonProperty("theta")]
+        public double? Theta { get; set; }
+
+        [JsonProperty("vega")]
+        public double? Vega { get; set; }
     }
 }
 

@@ -76,19 +76,35 @@ public sealed partial class DeribitExchange : LocalServer
             ["direction"] = buy ? "buy" : "sell", ["timestamp"] = Ms(time)
         });
 
-    /// <summary>Pushes an instrument's ticker (its mark volatility in percent and Greeks) to the sessions holding its ticker
+    /// <summary>Pushes an instrument's ticker (its mark volatility in percent, Greeks and day statistics) to the sessions holding its ticker
     /// channel, which the client names "{냐}" + instrument + "{냝}" (its table's markers) and reads as type.instrument.</summary>
     public int PublishTicker(string instrument, DateTime time, double markIv, double delta, double gamma, double theta, double vega, double rho)
     {
         var data = new JObject
         {
-            ["instrument_name"] = instrument, ["timestamp"] = Ms(time), ["mark_iv"] = markIv,
+            ["instrument_name"] = instrument, ["timestamp"] = Ms(time), ["mark_iv"] = markIv, ["stats"] = DayStats(instrument, Ms(time)),
             ["greeks"] = new JObject { ["delta"] = delta, ["gamma"] = gamma, ["theta"] = theta, ["vega"] = vega, ["rho"] = rho }
         };
         var sessions = Sessions.Where(s => { lock (Channels(s)) return Channels(s).Contains("{냐}" + instrument + "{냝}"); }).ToArray();
         foreach (var session in sessions)
             Notify(session, TickerType + "." + instrument, data);
         return sessions.Length;
+    }
+
+    /// <summary>A ticker's "stats", which the exchange always sends: high, low, volume and change in percent of the
+    /// instrument's trades in the 24 hours up to time (high, low and change null when it had none).</summary>
+    private JObject DayStats(string instrument, long time)
+    {
+        var day = trades.TryGetValue(instrument, out var list)
+            ? list.ToArray().Where(t => t.Time > time - 86_400_000 && t.Time <= time).OrderBy(t => t.Time).ToArray()
+            : Array.Empty<(long Time, decimal Price, decimal Amount, bool Buy, string Id)>();
+        if (day.Length == 0)
+            return new JObject { ["high"] = null, ["low"] = null, ["volume"] = 0m, ["price_change"] = null };
+        return new JObject
+        {
+            ["high"] = day.Max(t => t.Price), ["low"] = day.Min(t => t.Price), ["volume"] = day.Sum(t => t.Amount),
+            ["price_change"] = (day[^1].Price - day[0].Price) / day[0].Price * 100m
+        };
     }
 
     /// <summary>Pushes a book change on the book channel: levels as [action, price, amount].</summary>

@@ -11,7 +11,7 @@ public sealed class ConnectionBasedGreeksTests
 
     public ConnectionBasedGreeksTests(DeribitFixture fixture) => this.fixture = fixture;
 
-    // Deribit's ticker carries the option's mark volatility and Greeks; the strike (now one of the connection's symbols, so
+    // Deribit's ticker carries the option's mark volatility, Greeks and day statistics; the strike (now one of the connection's symbols, so
     // its day bars reach it) keeps them and the option analytics' row, priced "Connection based", shows them (the model
     // refused every option and gave NaN). On a connection of its own: the fixture's lists no strike.
     [Fact]
@@ -24,7 +24,11 @@ public sealed class ConnectionBasedGreeksTests
         call.NewDayBar += onDayBar;
         try
         {
+            fixture.Server.AddTrade(call.Id, DateTime.UtcNow.AddHours(-1), 0.05m, 3, true);
+            fixture.Server.AddTrade(call.Id, DateTime.UtcNow.AddMinutes(-1), 0.07m, 2, false);
             fixture.WaitFor(() => fixture.Server.PublishTicker(call.Id, DateTime.UtcNow, 65, 0.4, 0.0001, -20, 30, 5) > 0 && !double.IsNaN(call.IV), "the option's volatility");
+            // the ticker's day statistics (the part's Ticker) make the day bar's high, low and volume
+            Assert.Equal((0.07, 0.05, 5d), (call.High, call.Low, call.Volume));
 
             // 046's option desk row (internal to its assembly) as the option analytics panel ticks it
             var type = Assembly.Load("TradingPlatform.PresentationLayer.Panels").GetType("OptionAnalyticsPanel.OptionDeskVerticalTableItem")!;
