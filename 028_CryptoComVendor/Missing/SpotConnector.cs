@@ -1,5 +1,6 @@
 global using CryptoComPlaceOrderRequest = 넌.CreateOrderRequest;
 global using CryptoSymbolInfo = CryptoComVendor.Protocol.V2.ExchangeSymbol;
+global using CryptoComCancelOrderRequest = CryptoComVendor.API.Entities.ClosePositionInfo;
 global using ComplexBalanceItem = 냶.냶납;
 global using OrderItemBase = 냶.냶낭;
 global using UserOrderItem = 냶.냶낙;
@@ -50,29 +51,6 @@ namespace CryptoComVendor.Entity
         void 냶.냶낣.낿(Action handler) => BalancesUpdated += handler;
         void 냶.냶낣.낒(Action handler) => BalancesUpdated -= handler;
         bool 냶.냶낣.낿(string currency, out double available) => TryGetCryptoBalance(currency, out available);
-    }
-}
-
-namespace CryptoComVendor.API.Requests
-{
-    /// <summary>An order to cancel (private/cancel-order, or private/margin/cancel-order for a margin order).</summary>
-    internal class CryptoComCancelOrderRequest
-    {
-        public CryptoComCancelOrderRequest(CryptoSymbolInfo symbol, string orderId, bool isMarginTradingRequest)
-        {
-            SymbolId = symbol.Id;
-            OrderId = orderId;
-            IsMarginTradingRequest = isMarginTradingRequest;
-        }
-
-        [JsonProperty("instrument_name")]
-        public string SymbolId { get; }
-
-        [JsonProperty("order_id")]
-        public string OrderId { get; }
-
-        [JsonIgnore]
-        public bool IsMarginTradingRequest { get; set; }
     }
 }
 

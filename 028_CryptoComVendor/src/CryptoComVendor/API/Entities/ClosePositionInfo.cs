@@ -8,7 +8,7 @@ namespace CryptoComVendor.API.Entities
     /// </summary>
     class ClosePositionInfo
     {
-        private readonly CryptoComSymbol Symbol;
+        private readonly ICryptoComInstrument Symbol;
 
         [JsonProperty("instrument_name")]
         internal string SymbolId => this.Symbol.Id;
@@ -22,7 +22,7 @@ namespace CryptoComVendor.API.Entities
         [JsonIgnore]
         public bool IsMarginTradingRequest { get; set; }
 
-        public ClosePositionInfo(CryptoComSymbol symbol, string orderId, bool isMarginTradingRequest)
+        public ClosePositionInfo(ICryptoComInstrument symbol, string orderId, bool isMarginTradingRequest)
         {
             this.Symbol = symbol;
             this.OrderId = orderId;
