@@ -148,13 +148,13 @@ namespace WooXVendor
             {
                 Name = symbol.SymbolId,
                 Description = symbol.BaseAsset + "/" + symbol.QuoteAsset,
-                SymbolType = symbol.SymbolType == WooXSymbolType.Perpetual ? SymbolType.Swap : SymbolType.Crypto,
+                SymbolType = symbol.SymbolType == WooXSymbolType.Futures ? SymbolType.Swap : SymbolType.Crypto,
                 ProductAssetId = symbol.BaseAsset,
                 QuotingCurrencyAssetID = symbol.QuoteAsset,
                 ExchangeId = ExchangeId,
                 HistoryType = HistoryType.Last,
                 LotSize = 1,
-                NettingType = symbol.SymbolType == WooXSymbolType.Perpetual ? NettingType.OnePosition : NettingType.Default,
+                NettingType = symbol.SymbolType == WooXSymbolType.Futures ? NettingType.OnePosition : NettingType.Default,
                 AllowCalculateRealtimeChange = false,
                 AllowCalculateRealtimeVolume = false,
                 AllowCalculateRealtimeTicks = false

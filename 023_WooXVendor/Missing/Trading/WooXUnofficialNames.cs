@@ -6,7 +6,7 @@ global using WooXChildOrderRequest = 냭.WooXChildOrder;
 global using WooXCancelOrderRequest = 냭.WooXCancelOrderRequest;
 global using WooXTrade = 냭.WooXTrade;
 global using WooXTransfer = 냭.WooXTransfer;
-global using 냭넌 = WooXVendor.WooXSymbol;
+global using 냭넌 = Unbroken.WooXVendor.ClientGetHostSymbolInfoData;
 global using 냭납 = WooXVendor.API.IWooXExecution;
 
 namespace 냭

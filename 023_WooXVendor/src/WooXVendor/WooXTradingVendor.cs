@@ -783,7 +783,7 @@ namespace WooXVendor
                 // Market and stop-market buys on a spot symbol, outside SpotMagin mode, are sent
                 // as a quote amount: quantity times the current ask. For example, 0.5 at an ask of
                 // 60000 gives an amount of 30000. Without an ask the order is refused.
-                if (wooXAccount.AccountMode.GetValueOrDefault() != WooXAccountMode.SpotMagin && symbol.SymbolType == WooXSymbolType.Spot && parameters.Side == Side.Buy)
+                if (wooXAccount.AccountMode.GetValueOrDefault() != WooXAccountMode.SpotMagin && symbol.SymbolType == WooXSymbolType.Crypto && parameters.Side == Side.Buy)
                 {
                     if (!apiClient.TryGetQuote(symbol, out var quote) || !quote.AskPrice.HasValue)
                     {

@@ -387,7 +387,7 @@ namespace WooXVendor.Connection
 				// Inner calls pass inner = true, so isNewStream is false in them and this
 				// recursion stops after one level.
 				this.UpdateSubscription(symbol, StringTable.TickerTopic(), subscribe, true);
-				if (symbol.SymbolType == WooXSymbolType.Perpetual)
+				if (symbol.SymbolType == WooXSymbolType.Futures)
 				{
 					this.UpdateSubscription(symbol, StringTable.OpenInterestTopic(), subscribe, true);
 					this.UpdateSubscription(symbol, StringTable.FundingRateTopic(), subscribe, true);
