@@ -1,18 +1,14 @@
 using BinanceVendor;
 using TradingPlatform.BusinessLayer;
 
-/// <summary>The margin vendor's borrow and repay forms: their amount link, and the asset and amount they read.</summary>
+/// <summary>
+/// The margin vendor's borrow and repay forms: their link text and amounts written as the part's own helpers write them,
+/// and the asset and amount they read. (Their amount link is the trading vendor's 낗낭.낒.)
+/// </summary>
 internal static class AccountOperationsHelper
 {
-    /// <summary>The amount link sets the amount to its maximum.</summary>
-    public static void AmountItem_LinkClicked(object item)
-    {
-        if (item is SettingItemDouble amount)
-            amount.Value = amount.Maximum;
-    }
-
-    /// <summary>The link shows the maximum amount in the amount's asset.</summary>
-    public static string GetAmountLinkText(this SettingItemDoubleWithLink item) => item.Maximum.RoundToSignificant(item.Dimension, -8);
+    /// <summary>The link shows the maximum amount in the amount's asset: the part's SettingItemDoubleExtensions.FormatMaximum.</summary>
+    public static string GetAmountLinkText(this SettingItemDoubleWithLink item) => 낙.SettingItemDoubleExtensions.FormatMaximum(item);
 
     /// <summary>The chosen asset; false where none is chosen.</summary>
     public static bool TryGetAsset(this IEnumerable<SettingItem> items, out string asset)
@@ -25,9 +21,8 @@ internal static class AccountOperationsHelper
     /// <summary>The value of the setting of that name while it is visible, else default.</summary>
     public static T GetVisibleValue<T>(this IList<SettingItem> items, string name) => items.GetVisibleValueOrDefault(default(T), name);
 
-    /// <summary>A value rounded to 10^digits, written with that many decimals and the asset after it.</summary>
-    public static string RoundToSignificant(this double value, string asset, int digits)
-        => $"{Math.Round(value, -digits).ToString("F" + -digits, System.Globalization.CultureInfo.InvariantCulture)} {asset}".TrimEnd();
+    /// <summary>A value rounded to 10^digits and written with the asset after it: the part's DoubleExtensions.ToString.</summary>
+    public static string RoundToSignificant(this double value, string asset, int digits) => global::BinanceVendor.DoubleExtensions.ToString(value, asset, digits);
 
     public static string RoundToSignificant(this decimal value, string asset, int digits) => ((double)value).RoundToSignificant(asset, digits);
 

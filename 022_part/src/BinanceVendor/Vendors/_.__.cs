@@ -297,7 +297,7 @@ namespace BinanceVendor.Vendors
                         Relation = relation2,
                     },
 
-                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, AccountOperationsHelper.AmountItem_LinkClicked)
+                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, 낒)
                     {
                         Minimum = 0,
                         Maximum = 1,
@@ -351,7 +351,7 @@ namespace BinanceVendor.Vendors
                         Relation = relation3,
                     },
 
-                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, AccountOperationsHelper.AmountItem_LinkClicked)
+                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, 낒)
                     {
                         Minimum = 0,
                         Maximum = 1,
