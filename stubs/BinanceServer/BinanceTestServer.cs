@@ -1,4 +1,4 @@
-// Stands in for the exchange's REST API (/api/v3, /papi/v1, wallet transfers; /fapi, /dapi, /sapi margin in their own files) and its
+// Stands in for the exchange's REST API (/api/v3, /papi/v1, wallet transfers; /fapi, /dapi, the /papi account, /sapi margin in their own files) and its
 // WebSocket servers (combined market streams at /stream, the user-data WebSocket API at /ws-api/v3) for tests. Listens on 127.0.0.1 on a free
 // port only. Signed calls are checked like the exchange checks them: API key header, HMAC-SHA256 of the
 // query before "&signature=", timestamp inside recvWindow. Each reply carries the used request weight of

@@ -62,6 +62,7 @@ public sealed partial class BinanceTestServer
         Rest("GET", "/dapi/v1/order", 1, ctx => Signed(ctx, (a, p) => UmOrder(Trading.QueryOrder(a, CmMarket, p))));
         Rest("POST", "/dapi/v1/order", 1, ctx => Signed(ctx, (a, p) => UmOrder(NewCmOrder(a, p))));
         Rest("DELETE", "/dapi/v1/order", 1, ctx => Signed(ctx, (a, p) => UmOrder(Trading.CancelOrder(a, CmMarket, p, Now, false))));
+        MapPortfolioMargin();
     }
 
     private JsonNode CoinFuturesExchangeInfo() => new JsonObject

@@ -5,7 +5,7 @@ namespace BinanceVendor.Tests;
 
 /// <summary>
 /// The COIN-M futures profile ("{낛}") connected to its own replacement exchange: the builder's live endpoints pointed at
-/// the server's /dapi routes, and the rebate lookup (which the COIN-M client sends to the USDT-M host) at its /fapi one.
+/// the server's /dapi routes (its portfolio-margin ones at /papi), and the rebate lookup (which the COIN-M client sends to the USDT-M host) at its /fapi one.
 /// The contract filter keeps contracts whose status equals one of two hidden strings: the server reports the first's
 /// marker ("{넌넍}") as the status text it stands for.
 /// </summary>
@@ -23,6 +23,10 @@ public sealed class CoinFuturesFixture : IDisposable
         Server.CoinContractStatus = "{넌넍}";
         낗.낗남.RestEndpoint = Server.BaseAddress;
         낗.낗남.WssEndpoint = Server.StreamAddress + "?path=";
+        낗.낗남.PortfolioMarginRestEndpoint = Server.BaseAddress;
+        // Its own stream address: with the COIN-M trading connection's, the second connection's account stream kept the
+        // first's position updates from arriving (not traced).
+        낗.낗남.PortfolioMarginWssEndpoint = Server.StreamAddress + "?portfolio=1&path=";
         BinanceAPI.Clients.BinanceCoinMFuturesTradingClient.RebatesEndpoint = Server.BaseAddress;
 
         Core.Instance.Initialize();

@@ -31,6 +31,11 @@ namespace 낗
 
         internal static new string WssEndpoint { get; set; } = a.co.냎낳();
 
+        /// <summary>The live portfolio-margin trading endpoints (hidden strings), settable as the COIN-M ones are.</summary>
+        internal static string PortfolioMarginRestEndpoint { get; set; } = a.co.냎넁();
+
+        internal static string PortfolioMarginWssEndpoint { get; set; } = a.co.냎냧();
+
         public 낗남(IList<SettingItem> settings) : base(settings)
         {
         }
@@ -51,13 +56,13 @@ namespace 낗
 
             else if (this.낒냺낵.IsPortfolioMargin)
             {
-                this.낒냺낵.BaseMarketDataRestEndpoint = a.co.냎냘();
-                this.낒냺낵.BaseTradingRestEndpoint = a.co.냎넁();
-                this.낒냺낵.BaseMarketDataWssEndpoint = a.co.냎낳();
+                this.낒냺낵.BaseMarketDataRestEndpoint = RestEndpoint;
+                this.낒냺낵.BaseTradingRestEndpoint = PortfolioMarginRestEndpoint;
+                this.낒냺낵.BaseMarketDataWssEndpoint = WssEndpoint;
                 // Portfolio margin uses one trading stream endpoint when the connection type
                 // matches that value and another otherwise. Market data always stays on its own
                 // stream endpoint.
-                this.낒냺낵.BaseTradingWssEndpoint = this.낒냺낵.ConnectionType == a.co.냤() ? a.co.냎낳() : a.co.냎냧();
+                this.낒냺낵.BaseTradingWssEndpoint = this.낒냺낵.ConnectionType == a.co.냤() ? WssEndpoint : PortfolioMarginWssEndpoint;
             }
 
             else

@@ -1,0 +1,64 @@
+using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
+
+namespace BinanceVendor.Tests;
+
+/// <summary>
+/// The COIN-M profile's portfolio-margin mode: a trading connection whose mode setting ("{냪}" in "{냧}") holds the
+/// hidden value's marker "{냸}", on the server's /papi routes; its COIN-M wallet holds 1 BTC and a long position of 300
+/// BTCUSD_PERP contracts from 29000.
+/// </summary>
+[Collection(CoinFuturesCollection.Name)]
+public sealed class PortfolioMarginTests
+{
+    private const string ApiKey = "pm-trader", SecretKey = "pm-trader-secret";
+    private static readonly object Gate = new();
+    private static Connection trading;
+
+    private readonly CoinFuturesFixture fixture;
+
+    public PortfolioMarginTests(CoinFuturesFixture fixture)
+    {
+        this.fixture = fixture;
+    }
+
+    private Connection Trading()
+    {
+        lock (Gate)
+        {
+            if (trading != null)
+                return trading;
+
+            var account = fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["BTC"] = 1m });
+            var position = fixture.Server.Position(account, "BTCUSD_PERP");
+            (position.Amount, position.EntryPrice) = (300m, 29000m);
+
+            var tradingItem = new SelectItem("{냡}", "{냡}");
+            var settings = new List<SettingItem>
+            {
+                new SettingItemGroup("{냧}", new List<SettingItem>
+                {
+                    new SettingItemRadioLocalized(Vendor.CONNECTION, tradingItem, new List<SelectItem> { new("{냤}", "{냤}"), tradingItem }, 0),
+                    new SettingItemString("{넌냉}", ApiKey, 0),
+                    new SettingItemPassword("{넌넆}", new PasswordHolder(SecretKey, false, null), 0),
+                    new SettingItemString("{냪}", "{냸}", 0),
+                }, 0),
+            };
+            return trading = fixture.Connect(settings);
+        }
+    }
+
+    // The unified account's figures are the exchange's, in USD: its total available balance is the account item "{낭냔}".
+    [Fact]
+    public void Shows_the_unified_accounts_total_available_balance()
+    {
+        var connection = Trading();
+
+        Assert.Contains("GET /papi/v1/account", fixture.Server.Requests);
+        Assert.Contains("GET /papi/v1/balance", fixture.Server.Requests);
+        fixture.Server.Trading.TryGetAccount(ApiKey, out var serverAccount);
+        double Expected() => double.Parse(fixture.Server.PmAccount(serverAccount)["totalAvailableBalance"].ToString(), System.Globalization.CultureInfo.InvariantCulture);
+        var account = connection.BusinessObjects.Accounts.Single();
+        SpotFixture.WaitFor(() => account.AdditionalInfo?.TryGetItem("{낭냔}", out var item) == true && item.Value is double value && Math.Abs(value - Expected()) < 1e-6, "the total available balance");
+    }
+}
