@@ -127,14 +127,14 @@ namespace 냶
         internal 넌냛[] 넌(CancellationToken token, out string error) =>
             Items(Call<PositionList>(CryptoComWSMethods.GetPositionsRequestMethod, new { }, token), r => r.Positions, out error);
 
-        /// <summary>A page of the user's trades in [from, to] (ms), newest first (private/get-trades, one a second).</summary>
+        /// <summary>A page of the user's trades in [from, to) (ms), newest first (private/get-trades, one a second).</summary>
         internal 냶냂[] 낿(long from, long to, int pageSize, CancellationToken token, out string error)
         {
             RateLimits.GetDerivativeUserTrades.Wait();
             return Items(Call<UserTradesResponse<냶냂>>(CryptoComWSMethods.Trades_GetMethodName, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.TradesList, out error);
         }
 
-        /// <summary>A page of the order history in [from, to] (ms), newest first (private/get-order-history, one a second).</summary>
+        /// <summary>A page of the order history in [from, to) (ms), newest first (private/get-order-history, one a second).</summary>
         internal 냶낙[] 낒(long from, long to, int pageSize, CancellationToken token, out string error)
         {
             RateLimits.GetDerivativeOrdersHistory.Wait();

@@ -167,7 +167,7 @@ namespace CryptoComVendor.API
         internal OrderResult CancelOrder(CryptoComCancelOrderRequest request, CancellationToken token) =>
             Order(request.IsMarginTradingRequest ? CryptoComWSMethods.MarginOrder_CancelMethodName : CryptoComWSMethods.Order_CancelMethodName, request, token);
 
-        /// <summary>The user's trades in [from, to] (one a second).</summary>
+        /// <summary>The user's trades in [from, to) (one a second).</summary>
         internal UserTradeItem[] GetUserTrades(DateTime from, DateTime to, CancellationToken token, out string error)
         {
             RateLimits.GetSpotUserTrades.Wait();
@@ -180,7 +180,7 @@ namespace CryptoComVendor.API
             return Trades<CryptoComMarginTransfer>(CryptoComWSMethods.MarginTrades_GetMethodName, from, to, token, out error);
         }
 
-        /// <summary>The orders in [from, to] that left the book (one a second).</summary>
+        /// <summary>The orders in [from, to) that left the book (one a second).</summary>
         internal UserOrderItem[] GetOrdersHistory(DateTime from, DateTime to, CancellationToken token, out string error)
         {
             RateLimits.GetSpotOrdersHistory.Wait();

@@ -158,9 +158,9 @@ public sealed class CryptoComServer : IDisposable
 
     private static JObject Ok(JObject result) => new JObject { ["code"] = 0, ["result"] = result };
 
-    /// <summary>Records of [from, to] by create_time, newest first, at most a page.</summary>
+    /// <summary>Records of [from, to) by create_time (the exchange's start is inclusive, its end exclusive), newest first, at most a page.</summary>
     private static IEnumerable<JObject> Page(IEnumerable<JObject> records, long from, long to, int pageSize) =>
-        records.Where(r => (long)r["create_time"]! >= from && (long)r["create_time"]! <= to).OrderByDescending(r => (long)r["create_time"]!).Take(pageSize);
+        records.Where(r => (long)r["create_time"]! >= from && (long)r["create_time"]! < to).OrderByDescending(r => (long)r["create_time"]!).Take(pageSize);
 
     /// <summary>A record as the account sees it (without the server's own fields).</summary>
     private static JObject View(JObject record)

@@ -326,12 +326,13 @@ namespace 냶
                 }
 
                 // A full page means more records may remain, so the next request ends at the time
-                // of the last record on this page. The boundary record can come back again on the
-                // next page because end is reused as is. A short page is the last one, so progress
-                // is set to progressTo and paging stops.
+                // of the last record on this page (the exchange's end is exclusive, so one ms past it:
+                // records of that ms beyond the page are not lost, and the boundary record can come
+                // back again). A short page is the last one, so progress is set to progressTo and
+                // paging stops.
                 if (page.Length == pageSize)
                 {
-                    end = page.Last().냵낫;
+                    end = page.Last().냵낫 + 1;
                     // Progress runs from progressFrom at the start of paging and grows as end
                     // moves back from to toward from: the distance walked is (to - end). For
                     // example, with from 0, to 1000, end 600, and a span of 0 to 1 it reports
@@ -380,7 +381,7 @@ namespace 냶
 
                 if (page.Length == pageSize)
                 {
-                    end = page.Last().냚난;
+                    end = page.Last().냚난 + 1;
                     // This uses the same progress formula as the trade history loop, with end
                     // taken from the last order on the page.
                     float progress = progressFrom + (to - end) * (progressTo - progressFrom) / (to - from);
