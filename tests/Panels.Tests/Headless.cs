@@ -9,7 +9,7 @@ namespace Panels.Tests;
 /// <summary>
 /// Test harness in place of 032's window and browser and 037's host: any interface member answers a default (an
 /// interface or plain-class result is another headless object or a new instance), the browser keeps the element handlers the panel registers so a test
-/// can click, and a message box is answered Yes.
+/// can click, a page query is answered with no value, and a message box is answered Yes.
 /// </summary>
 public class Headless : DispatchProxy
 {
@@ -67,6 +67,8 @@ public class Headless : DispatchProxy
                 lock (Settings)
                     Settings[(string)args[0]] = args[1];
                 return null;
+            case nameof(IHtmlBindable.GetHtmlValue):
+                return new NativeJavascriptResponse();   // the browser answers every query (032's: no value while it is not ready)
             case nameof(INativeDispatcher.Invoke):
             case nameof(INativeDispatcher.InvokeAsync):
                 return args[0] is Delegate work ? work.DynamicInvoke() : null;
