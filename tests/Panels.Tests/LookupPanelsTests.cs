@@ -71,8 +71,8 @@ public class LookupPanelsTests : IDisposable
     {
         var panel = TablePanelHost.Open<SymbolsLookupPlugin.SymbolsLookupPlugin>("SymbolsLookupPlugin", new PluginParameters { { "SearchRequest", "ALPHA" } });
 
-        Assert.True(SpinWait.SpinUntil(() => Listed<Symbol>(panel).Count == 2, 60000), string.Join(",", Listed<Symbol>(panel)));
-        Assert.Equal(["ALPHA1", "ALPHA2"], Listed<Symbol>(panel));
+        // each connection's node is filled on its own search task: a read while another fills comes back empty
+        Assert.True(SpinWait.SpinUntil(() => Listed<Symbol>(panel).SequenceEqual(["ALPHA1", "ALPHA2"]), 60000), string.Join(",", Listed<Symbol>(panel)));
 
         Headless.Raise(panel.Window.Browser, "search_input_text", "oninput", "alpha2");
         Assert.True(SpinWait.SpinUntil(() => Listed<Symbol>(panel).SequenceEqual(["ALPHA2"]), 60000), string.Join(",", Listed<Symbol>(panel)));
