@@ -72,7 +72,8 @@ public sealed class SpotTradingTests
                 new SettingItemDateTime("{넌넄}", DateTime.UtcNow.AddMinutes(1)),
             };
 
-            var report = Core.Instance.GetReport(new ReportRequestParameters { ReportType = type, Progress = new Progress<float>() });
+            // as 046's reports panel asks it: no progress of its own
+            var report = Core.Instance.GetReport(new ReportRequestParameters { ReportType = type });
 
             var row = Assert.Single(report.Rows);
             Assert.Contains("GET /api/v3/myTrades", fixture.Server.Requests);
