@@ -60,9 +60,9 @@ public class LookupPanelsTests : IDisposable
         {
             return tree.AllNodes.Where(n => n.Tag is T).Select(n => n.Text).Order().ToList();
         }
-        catch (InvalidOperationException)
+        catch (Exception e) when (e is InvalidOperationException or NullReferenceException or ArgumentException)
         {
-            return [];   // the lookup is filling the tree on its search task
+            return [];   // the lookup is filling the tree on its search task (a node list read while it grows)
         }
     }
 
