@@ -38,10 +38,11 @@ public class DomSurfacePanelTests
         Assert.NotNull(history);
 
         var time = DateTime.UtcNow.AddHours(1);
-        vendor.SendBook("DSP1", [(99.5, 3), (99, 7)], [(100.5, 4), (101, 9)]);
-        // the book is taken in on the panel's timer: quotes before it make snapshots of an empty book
+        // the book is taken in on the panel's timer: quotes before it make snapshots of an empty book; the book is sent
+        // again each round until a snapshot holds it (a loaded CI run saw a single early book never reach the surface)
         for (int i = 0; i < 1200 && (history.Count == 0 || ((DomSurfaceHistoryItem)history[0, SeekOriginHistory.End]).Bids?.Any() != true); i++)
         {
+            vendor.SendBook("DSP1", [(99.5, 3), (99, 7)], [(100.5, 4), (101, 9)]);
             vendor.SendQuote("DSP1", 99.5, 100.5, time.AddSeconds(i));
             Thread.Sleep(50);
         }
