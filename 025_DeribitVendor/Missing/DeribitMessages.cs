@@ -1,7 +1,8 @@
-// The JSON-RPC envelope and the market-data models of the Deribit client, written from their callers
-// (DeribitWebSocketApi, 냎냃, DeribitMarketDataVendor). Field names are those of the exchange's public API; the envelope
-// keys the part reads through its hidden string table are read here through the same accessors. The error of a reply
-// is the part's JsonRpcError (alias DeribitError); the request, instrument, quote, ticker, bars, option series
+// The market-data models of the Deribit client, written from their callers (DeribitWebSocketApi, 냎냃,
+// DeribitMarketDataVendor). Field names are those of the exchange's public API. The reply envelope is the part's
+// JsonRpcMessage/JsonRpcResult (aliases DeribitResponse, 냎냮, DeribitErrorResponse; 냎넇 in Obfuscated.cs), its error the
+// part's JsonRpcError (alias DeribitError); the envelope keys the part's reader finds through its hidden string table are
+// read here through the same accessors. The request, instrument, quote, ticker, bars, option series
 // and book are the part's Entities/Request, Entities/Instrument, Entities/QuoteMessage, Entities/Ticker, API/Candles, Common/OptionsChain and
 // Common/OrderBookNotification (aliases in GlobalUsings.cs).
 using System.Runtime.Serialization;
@@ -11,44 +12,35 @@ using Newtonsoft.Json.Linq;
 
 namespace DeribitVendor
 {
-    /// <summary>A reply. Its error sits under the same key the socket reader looks for (a.j.냼).</summary>
-    internal class DeribitResponse
+    /// <summary>
+    /// The part's reply envelope (src/DeribitVendor/JsonRpcMessage.cs) read where the socket reader finds a reply's
+    /// parts: DeribitWebSocketApi.OnMessageReceived looks the error up under its hidden-table key a.j.냼 (a marker here,
+    /// as the stub sends it), the envelope binds it by its plain name.
+    /// </summary>
+    internal partial class JsonRpcMessage
     {
         [JsonExtensionData]
-        protected IDictionary<string, JToken> Fields { get; set; } = new Dictionary<string, JToken>();
-
-        [JsonIgnore]
-        public DeribitError Error { get; set; }
+        private IDictionary<string, JToken> otherKeys = new Dictionary<string, JToken>();
 
         [OnDeserialized]
-        private void OnDeserializedResponse(StreamingContext context)
+        private void OnDeserializedError(StreamingContext context)
         {
-            if (this.Fields.TryGetValue(a.j.냼(), out var error) && error.HasValues)
-                this.Error = error.ToObject<DeribitError>();
-            this.OnDeserialized();
+            if (this.OtherKey(a.j.냼()) is { HasValues: true } error)
+                this.Error = error.ToObject<JsonRpcError>();
         }
 
-        protected virtual void OnDeserialized()
-        {
-        }
+        protected JToken OtherKey(string key) => this.otherKeys.TryGetValue(key, out var value) ? value : null;
     }
 
-    /// <summary>A typed reply; its result sits under the key the socket reader looks for (a.j.냘).</summary>
-    internal class DeribitResult<T> : DeribitResponse
+    /// <summary>The part's typed reply: its result under the reader's key a.j.냘, as the error above.</summary>
+    internal partial class JsonRpcResult<M>
     {
-        [JsonIgnore]
-        public T Result { get; set; }
-
-        protected override void OnDeserialized()
+        [OnDeserialized]
+        private void OnDeserializedResult(StreamingContext context)
         {
-            if (this.Fields.TryGetValue(a.j.냘(), out var result) && result.Type != JTokenType.Null)
-                this.Result = result.ToObject<T>();
+            if (this.OtherKey(a.j.냘()) is { Type: not JTokenType.Null } result)
+                this.Result = result.ToObject<M>();
         }
-    }
-
-    internal class DeribitErrorResponse
-    {
-        public DeribitError Error { get; set; }
     }
 
     internal class DeribitResponseWaiter<T> : 냎.냎넄<T>

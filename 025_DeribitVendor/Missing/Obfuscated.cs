@@ -41,8 +41,8 @@ namespace 냎
         }
     }
 
-    /// <summary>A typed reply of the signed client.</summary>
-    internal class 냎넇<T> : DeribitResult<T>
+    /// <summary>A typed reply under the signed client's name: the part's JsonRpcResult.</summary>
+    internal class 냎넇<T> : JsonRpcResult<T>
     {
     }
 

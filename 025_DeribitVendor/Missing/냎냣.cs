@@ -19,7 +19,7 @@ namespace 냎
             this.Heartbeat += response =>
             {
                 if (response.Error != null)
-                    this.errors?.Invoke(new DeribitErrorResponse { Error = response.Error });
+                    this.errors?.Invoke(response);
             };
         }
 
@@ -66,7 +66,7 @@ namespace 냎
         {
             if (message.Method == PublicDataSubKeys.endpoint_get_tradingview_chart_data)
             {
-                message.Response = data.ToObject<DeribitResult<DeribitChartResult>>();
+                message.Response = data.ToObject<JsonRpcResult<DeribitChartResult>>();
                 return;
             }
 
@@ -74,13 +74,13 @@ namespace 냎
             switch (message.Method)
             {
                 case JRpcMethods.api_private_user_trades_by_instrument_and_time:
-                    message.Response = data.ToObject<DeribitResult<DeribitTradesResult>>();
+                    message.Response = data.ToObject<JsonRpcResult<DeribitTradesResult>>();
                     return;
                 case 냎.냎냃.TransactionLogMethod:
-                    message.Response = data.ToObject<DeribitResult<DeribitTransactionLogPage>>();
+                    message.Response = data.ToObject<JsonRpcResult<DeribitTransactionLogPage>>();
                     return;
                 case PublicDataSubKeys.endpoint_get_book_summary_by_instrument:
-                    message.Response = data.ToObject<DeribitResult<IList<DeribitTicker>>>();
+                    message.Response = data.ToObject<JsonRpcResult<IList<DeribitTicker>>>();
                     return;
             }
 
@@ -92,7 +92,7 @@ namespace 냎
 
         protected virtual void 낿(DeribitRequest request) => base.OnRequestSent(request);
 
-        protected DeribitResult<T> 낿<T>(DeribitRequest request, CancellationToken token, out DeribitError error) where T : class =>
+        protected JsonRpcResult<T> 낿<T>(DeribitRequest request, CancellationToken token, out DeribitError error) where T : class =>
             this.SendRequest<T>(request, token, out error);
 
         protected DeribitResponse 낿(DeribitRequest request, CancellationToken token, out DeribitError error) =>

@@ -268,19 +268,19 @@ namespace DeribitVendor
       switch (response.Method)
       {
         case var method when method == a.j.낸():
-          response.Response = result.ToObject<DeribitResult<IList<DeribitCurrency>>>();
+          response.Response = result.ToObject<JsonRpcResult<IList<DeribitCurrency>>>();
           return;
         case var method when method == a.j.낦():
-          response.Response = result.ToObject<DeribitResult<IList<DeribitInstrument>>>();
+          response.Response = result.ToObject<JsonRpcResult<IList<DeribitInstrument>>>();
           return;
         case var method when method == a.j.낽():
-          response.Response = result.ToObject<DeribitResult<IList<DeribitTicker>>>();
+          response.Response = result.ToObject<JsonRpcResult<IList<DeribitTicker>>>();
           return;
         case var method when method == a.j.냵():
-          response.Response = result.ToObject<DeribitResult<DeribitTradeHistory>>();
+          response.Response = result.ToObject<JsonRpcResult<DeribitTradeHistory>>();
           return;
         case var method when method == a.j.냚():
-          response.Response = result.ToObject<DeribitResult<DeribitHistoryData>>();
+          response.Response = result.ToObject<JsonRpcResult<DeribitHistoryData>>();
           return;
       }
     }
@@ -541,7 +541,7 @@ namespace DeribitVendor
     /// Waits up to five minutes or until the token is cancelled. Returns null on timeout or server
     /// error; error is set only when a response arrived.
     /// </summary>
-    protected DeribitResult<T> SendRequest<T>(DeribitRequest request, CancellationToken token, out DeribitError error) where T : class
+    protected JsonRpcResult<T> SendRequest<T>(DeribitRequest request, CancellationToken token, out DeribitError error) where T : class
     {
       error = null;
       var response = new DeribitResponseWaiter<DeribitResponse>(request.Id)
@@ -560,7 +560,7 @@ namespace DeribitVendor
         error = response.Response.Error;
 
         if (error == null)
-          return (DeribitResult<T>)response.Response;
+          return (JsonRpcResult<T>)response.Response;
       }
 
       return null;

@@ -3,7 +3,7 @@ using Newtonsoft.Json;
 namespace DeribitVendor
 {
     // https://docs.deribit.com/#json-rpc
-    internal class JsonRpcMessage
+    internal partial class JsonRpcMessage
     {
         #region Fields
 

@@ -3,7 +3,7 @@ using Newtonsoft.Json;
 namespace DeribitVendor
 {
     // https://docs.deribit.com/#json-rpc
-    internal class JsonRpcResult<M> : JsonRpcMessage
+    internal partial class JsonRpcResult<M> : JsonRpcMessage
     {
         #region Properties
 
