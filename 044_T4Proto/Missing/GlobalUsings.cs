@@ -4,3 +4,11 @@ global using MarketDataSessionStanding = 낷.DailyStatistics;
 global using TradingPlatform.BusinessLayer.Utils;
 // The chart reply's bar (src/_/ChartResponse.cs) is the vendor's Candle.
 global using 낷냼 = LorneRix.Models.Candle;
+// The vendor's names for the account stream's order, position and trade: the part's own classes in src/_.
+global using ValvatixOrderResponse = 낷.BrokerOrder;
+global using ValvatixPosition = 낷.BrokerPosition;
+global using ValvatixTrade = 낷.BrokerTrade;
+// The hidden names src/_'s classes call: their symbol (with its id builder 낿), their converters, OrderStorage's order.
+global using 낷남 = LorneRix.ValvatixSymbol;
+global using 낷낤 = LorneRix.ValvatixTypeConverters;
+global using 낷낓 = 낷.BrokerOrder;

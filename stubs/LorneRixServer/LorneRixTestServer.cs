@@ -1,8 +1,9 @@
 // Stands in for: the futures broker the LorneRix vendor (044) connects to, on 127.0.0.1 and a free port.
 // WebSocket (binary frames, one protobuf T4Proto.V1.Service.ClientMessage in / ServerMessage out each): login with
 // firm, user and password; the REST token; account subscription (details, figures, positions); market-depth
-// subscriptions (book snapshot, then published books, trades and session high/low); order submit (market orders fill
-// at the best opposite price of the book; bracket legs are held), revise and pull; heartbeat echo.
+// subscriptions (book snapshot, then published books, trades and session high/low); order submit (a full order update;
+// market orders fill level by level against the book, each fill an order trade update with the order's status and
+// filled volume so far; bracket legs are held, linked with the main order), revise and pull (status updates); heartbeat echo.
 // REST (bearer token from the socket): /markets/exchanges, /markets/search, /markets/definition, /chart/tradehistory
 // (the trades added, in US Central time) and /chart/barchart (those trades aggregated into bars of the asked period).
 using System.Collections.Concurrent;
@@ -253,12 +254,13 @@ public sealed class LorneRixTestServer : IDisposable
                     if (!orders.TryGetValue(revise.UniqueId, out var order)) continue;
                     var update = order.Update.Clone();
                     update.CurrentVolume = revise.Volume;
-                    if (revise.LimitPrice is not null) update.LimitPrice = revise.LimitPrice;
-                    if (revise.StopPrice is not null) update.StopPrice = revise.StopPrice;
+                    if (revise.LimitPrice is not null) update.CurrentLimitPrice = revise.LimitPrice;
+                    if (revise.StopPrice is not null) update.CurrentStopPrice = revise.StopPrice;
                     if (revise.TrailPrice is not null) update.TrailDistance = revise.TrailPrice;
+                    update.Change = OrderChange.RevisionSuccess;
                     update.Time = Timestamp.FromDateTime(DateTime.UtcNow);
                     order.Update = update;
-                    SendOrders(session, new[] { update });
+                    SendOrders(session, statuses: new[] { StatusOf(update) });
                 }
                 break;
 
@@ -266,12 +268,13 @@ public sealed class LorneRixTestServer : IDisposable
                 if (!session.LoggedIn) break;
                 foreach (var pull in message.OrderPull.Pulls)
                 {
-                    if (!orders.TryGetValue(pull.UniqueId, out var order) || order.Update.Status != (int)T4Proto.V1.Common.OrderStatus.Working) continue;
+                    if (!orders.TryGetValue(pull.UniqueId, out var order) || order.Update.Status != T4Proto.V1.Common.OrderStatus.Working) continue;
                     var update = order.Update.Clone();
-                    update.Status = (int)T4Proto.V1.Common.OrderStatus.Finished;
+                    update.Status = T4Proto.V1.Common.OrderStatus.Finished;
+                    update.Change = OrderChange.PullSuccess;
                     update.Time = Timestamp.FromDateTime(DateTime.UtcNow);
                     order.Update = update;
-                    SendOrders(session, new[] { update });
+                    SendOrders(session, statuses: new[] { StatusOf(update) });
                 }
                 break;
         }
@@ -286,12 +289,12 @@ public sealed class LorneRixTestServer : IDisposable
             return;
 
         var now = Timestamp.FromDateTime(DateTime.UtcNow);
-        OrderUpdate NewUpdate(OrderSubmit.Types.Order o, string parent) => new()
+        OrderUpdate NewUpdate(OrderSubmit.Types.Order o, string parent, T4Proto.V1.Common.OrderStatus status) => new()
         {
             AccountId = submit.AccountId, ExchangeId = market.ExchangeId, ContractId = market.ContractId, MarketId = market.MarketId,
             UniqueId = "ORD" + Interlocked.Increment(ref nextId), Tag = o.Tag, ParentUniqueId = parent ?? string.Empty,
-            BuySell = o.BuySell, PriceType = o.PriceType, TimeType = o.TimeType, Status = (int)T4Proto.V1.Common.OrderStatus.Working,
-            CurrentVolume = o.Volume, LimitPrice = o.LimitPrice, StopPrice = o.StopPrice, TrailDistance = o.TrailDistance, Time = now
+            BuySell = o.BuySell, PriceType = o.PriceType, TimeType = o.TimeType, Status = status, Change = OrderChange.SubmissionSuccess,
+            CurrentVolume = o.Volume, CurrentLimitPrice = o.LimitPrice, CurrentStopPrice = o.StopPrice, TrailDistance = o.TrailDistance, Time = now
         };
 
         if (main.PriceType == T4Proto.V1.Common.PriceType.Flatten)
@@ -300,14 +303,16 @@ public sealed class LorneRixTestServer : IDisposable
             return;
         }
 
-        var mainUpdate = NewUpdate(main, null);
-        // Bracket legs are held offsets of the main order; they ride on its update.
-        foreach (var leg in submit.Orders.Skip(1))
+        var mainUpdate = NewUpdate(main, null, T4Proto.V1.Common.OrderStatus.Working);
+        // Bracket legs are held orders of the main order's group (their prices the offsets sent), linked with it.
+        var legs = submit.Orders.Skip(1).Select(leg => NewUpdate(leg, mainUpdate.UniqueId, T4Proto.V1.Common.OrderStatus.Held)).ToList();
+        var group = new[] { mainUpdate }.Concat(legs).ToList();
+        foreach (var update in group)
         {
-            if (leg.PriceType == T4Proto.V1.Common.PriceType.Limit) mainUpdate.TakeProfitOffset = leg.LimitPrice;
-            else mainUpdate.StopLossOffset = leg.StopPrice;
+            update.ExecutingGroupId = mainUpdate.UniqueId;
+            if (legs.Count > 0) update.OrdersLinked = string.Join("_", group.Select(u => u.UniqueId));
+            orders[update.UniqueId] = new Order { Update = update };
         }
-        orders[mainUpdate.UniqueId] = new Order { Update = mainUpdate };
 
         if (main.PriceType != T4Proto.V1.Common.PriceType.Market)
         {
@@ -315,32 +320,46 @@ public sealed class LorneRixTestServer : IDisposable
             return;
         }
 
-        // A market order fills at the best opposite price of the book.
-        (decimal Price, int Volume) best;
+        // A market order fills level by level against the opposite side of the book; what the book can't fill stays working.
+        List<(decimal Price, int Volume)> levels;
         lock (market)
+            levels = (main.BuySell == BuySell.Buy ? market.Offers : market.Bids).ToList();
+        if (levels.Count == 0)
         {
-            var side = main.BuySell == BuySell.Buy ? market.Offers : market.Bids;
-            if (side.Count == 0)
-            {
-                mainUpdate.Status = (int)T4Proto.V1.Common.OrderStatus.Rejected;
-                mainUpdate.StatusDetail = "No price";
-                SendOrders(session, new[] { mainUpdate });
-                return;
-            }
-            best = side[0];
+            mainUpdate.Status = T4Proto.V1.Common.OrderStatus.Rejected;
+            mainUpdate.Change = OrderChange.SubmissionRejected;
+            mainUpdate.StatusDetail = "No price";
+            SendOrders(session, new[] { mainUpdate });
+            return;
         }
-        mainUpdate.Status = (int)T4Proto.V1.Common.OrderStatus.Finished;
-        mainUpdate.TotalFillVolume = main.Volume;
-        var fill = new OrderUpdateTrade
+        var fills = new List<OrderUpdateTrade>();
+        var cost = 0m;
+        foreach (var level in levels)
         {
-            AccountId = submit.AccountId, ExchangeId = market.ExchangeId, ContractId = market.ContractId, MarketId = market.MarketId,
-            UniqueId = mainUpdate.UniqueId, TradeId = "TRD" + Interlocked.Increment(ref nextId), BuySell = main.BuySell,
-            PriceType = main.PriceType, Volume = main.Volume, Price = P(best.Price), Time = now
-        };
-        SendOrders(session, new[] { mainUpdate }, fill);
+            var volume = Math.Min(level.Volume, main.Volume - mainUpdate.TotalFillVolume);
+            if (volume <= 0) break;
+            mainUpdate.TotalFillVolume += volume;
+            cost += level.Price * volume;
+            var done = mainUpdate.TotalFillVolume == main.Volume;
+            if (done) { mainUpdate.Status = T4Proto.V1.Common.OrderStatus.Finished; mainUpdate.Change = OrderChange.TradeCompleted; }
+            fills.Add(new OrderUpdateTrade
+            {
+                AccountId = submit.AccountId, ExchangeId = market.ExchangeId, ContractId = market.ContractId, MarketId = market.MarketId,
+                UniqueId = mainUpdate.UniqueId, TradeId = "TRD" + Interlocked.Increment(ref nextId), BuySell = main.BuySell,
+                PriceType = main.PriceType, Volume = volume, Price = P(level.Price), Time = now,
+                Status = mainUpdate.Status, Change = done ? OrderChange.TradeCompleted : OrderChange.Trade, TotalFillVolume = mainUpdate.TotalFillVolume
+            });
+        }
+        // The order goes out as it was submitted; its fills follow.
+        var submitted = mainUpdate.Clone();
+        submitted.Status = T4Proto.V1.Common.OrderStatus.Working;
+        submitted.Change = OrderChange.SubmissionSuccess;
+        submitted.TotalFillVolume = 0;
+        SendOrders(session, new[] { submitted }, trades: fills);
+        var filled = mainUpdate.TotalFillVolume;
         var position = positions.AddOrUpdate(submit.AccountId + "/" + market.MarketId,
-            _ => main.BuySell == BuySell.Buy ? (main.Volume, 0, best.Price * main.Volume) : (0, main.Volume, best.Price * main.Volume),
-            (_, p) => main.BuySell == BuySell.Buy ? (p.Buys + main.Volume, p.Sells, p.Cost + best.Price * main.Volume) : (p.Buys, p.Sells + main.Volume, p.Cost + best.Price * main.Volume));
+            _ => main.BuySell == BuySell.Buy ? (filled, 0, cost) : (0, filled, cost),
+            (_, p) => main.BuySell == BuySell.Buy ? (p.Buys + filled, p.Sells, p.Cost + cost) : (p.Buys, p.Sells + filled, p.Cost + cost));
         SendPosition(session, submit.AccountId, market, position);
     }
 
@@ -366,13 +385,21 @@ public sealed class LorneRixTestServer : IDisposable
         });
     }
 
-    private static void SendOrders(Session session, IEnumerable<OrderUpdate> updates, OrderUpdateTrade trade = null)
+    private static void SendOrders(Session session, IEnumerable<OrderUpdate> updates = null, IEnumerable<OrderUpdateStatus> statuses = null, IEnumerable<OrderUpdateTrade> trades = null)
     {
         var multi = new OrderUpdateMulti();
-        multi.Updates.AddRange(updates.Select(u => u.Clone()));
-        if (trade is not null) multi.Trades.Add(trade);
+        multi.Updates.AddRange((updates ?? Array.Empty<OrderUpdate>()).Select(u => u.Clone()));
+        multi.Statuses.AddRange(statuses ?? Array.Empty<OrderUpdateStatus>());
+        multi.Trades.AddRange(trades ?? Array.Empty<OrderUpdateTrade>());
         session.Send(new ServerMessage { OrderUpdateMulti = multi });
     }
+
+    private static OrderUpdateStatus StatusOf(OrderUpdate update) => new()
+    {
+        AccountId = update.AccountId, ExchangeId = update.ExchangeId, ContractId = update.ContractId, MarketId = update.MarketId,
+        UniqueId = update.UniqueId, Status = update.Status, Change = update.Change, CurrentVolume = update.CurrentVolume,
+        CurrentLimitPrice = update.CurrentLimitPrice, CurrentStopPrice = update.CurrentStopPrice, Time = update.Time
+    };
 
     #endregion
 

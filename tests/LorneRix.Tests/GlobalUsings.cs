@@ -1,3 +1,7 @@
-// The part's names of its quote and session records (its own aliases, 044_T4Proto/Missing/GlobalUsings.cs).
+// The part's names of its quote and session records and of the account stream's order, position and trade (its own
+// aliases, 044_T4Proto/Missing/GlobalUsings.cs).
 global using MarketDataPriceLevel = 낷.Quote;
 global using MarketDataSessionStanding = 낷.DailyStatistics;
+global using ValvatixOrderResponse = 낷.BrokerOrder;
+global using ValvatixPosition = 낷.BrokerPosition;
+global using ValvatixTrade = 낷.BrokerTrade;

@@ -167,7 +167,9 @@ public sealed class LorneRixClientTests
             Assert.Equal(OrderStatus.Opened, working.OrderStatus);
             Assert.Equal(OrderType.Limit, working.OrderTypeId);
             Assert.Equal((4995.5, 2d, Side.Buy), (working.LimitPrice.Value, working.TotalQuantity, working.Side));
-            Assert.Equal((2.5, -1.25), (working.TakeProfit.Value, working.StopLoss.Value));
+            // The held take-profit and stop-loss legs are linked with it.
+            Assert.True(working.HasSlTp);
+            Assert.Equal(3, working.LinkedOrders.Length);
             Assert.True(client.OrdersProvider.낿(working.OrderId, out _));
 
             var revise = new OrderRevise.Types.Revise { UniqueId = working.OrderId, Volume = 1, LimitPrice = ValvatixConverters.ToProtoPrice(4996m) };
@@ -193,6 +195,7 @@ public sealed class LorneRixClientTests
             Assert.Equal(("ACC1", "Demo account", 50000d), (account.Id, account.Name, account.Balance));
 
             var symbol = Es(client);
+            fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5000.00m, 3), (4999.75m, 5) }, new[] { (5000.25m, 2), (5000.50m, 4) });
             var fills = new List<ValvatixTrade>();
             var positions = new List<ValvatixPosition>();
             var orders = new List<ValvatixOrderResponse>();
@@ -204,7 +207,7 @@ public sealed class LorneRixClientTests
             Assert.True(client.PlaceOrder(symbol, "ACC1", out var error, order), error);
 
             BrokerFixture.WaitFor(() => positions.Count > 0, "the position");
-            Assert.Equal(OrderStatus.Filled, orders.Single().OrderStatus);
+            Assert.Equal(OrderStatus.Filled, orders.Distinct().Single().OrderStatus);
             var fill = fills.Single();
             Assert.Equal((symbol.Id, 3d, Side.Sell), (fill.SymbolId, fill.Quantity, fill.Side));
             var position = positions.Single();
@@ -215,6 +218,35 @@ public sealed class LorneRixClientTests
             Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);
             BrokerFixture.WaitFor(() => positions.Count > 1, "the flat position");
             Assert.Equal(0, positions[1].Quantity);
+        }
+        finally { client.Close(); }
+    }
+
+    [Fact]
+    public void Trading_MarketOrderFillsInSteps_TheOrderCarriesEachFill()
+    {
+        var client = Connect();
+        try
+        {
+            var symbol = Es(client);
+            fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5000.00m, 3), (4999.75m, 5) }, new[] { (5000.25m, 2), (5000.50m, 4) });
+            var states = new List<(OrderStatus, double, double?)>();
+            var fills = new List<(double, double?)>();
+            var positions = new List<double>();
+            client.Subscribe((ValvatixOrderResponse o) => { lock (states) states.Add((o.OrderStatus, o.FilledQuantity, o.Price)); });
+            client.Subscribe((ValvatixTrade t) => { lock (fills) fills.Add((t.Quantity, t.Price)); });
+            client.Subscribe((ValvatixPosition p) => { lock (positions) positions.Add(p.Quantity); });
+
+            // 3 bought against 2 at the best offer and 1 at the next: the order is working with 2 filled, then filled.
+            var order = new OrderSubmit.Types.Order { BuySell = BuySell.Buy, PriceType = T4Proto.V1.Common.PriceType.Market, Volume = 3, Tag = "m2" };
+            Assert.True(client.PlaceOrder(symbol, "ACC1", out var error, order), error);
+            BrokerFixture.WaitFor(() => positions.Count > 0, "the position");
+            Assert.Equal(new (OrderStatus, double, double?)[] { (OrderStatus.Opened, 0, null), (OrderStatus.Opened, 2, 5000.25), (OrderStatus.Filled, 3, 5000.5) }, states);
+            Assert.Equal(new (double, double?)[] { (2, 5000.25), (1, 5000.5) }, fills);
+            Assert.Equal(3, positions.Single());
+
+            Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);
+            BrokerFixture.WaitFor(() => positions.Count > 1, "the flat position");
         }
         finally { client.Close(); }
     }

@@ -34,7 +34,9 @@ internal class ValvatixClient
     private readonly ValvatixEnvironment environment;
     private readonly ConcurrentDictionary<string, TaskCompletionSource<ServerMessage>> pending = new();
     private readonly ConcurrentDictionary<string, ValvatixSymbol> symbolsByMarketId = new();
-    private readonly ConcurrentDictionary<string, Subscription> subscriptions = new();
+    private readonly ConcurrentDictionary<string, 낷.SymbolSubscription> subscriptions = new();
+    // The markets whose whole book went to the DOM handlers (the first depth message after subscribing to Level2).
+    private readonly ConcurrentDictionary<string, byte> booksSent = new();
 
     private 낷.T4WebsocketClient socket;
     private HttpClient http;
@@ -59,20 +61,14 @@ internal class ValvatixClient
         this.environment = environment;
     }
 
-    // The part's keyed stores (src/_/DictionaryStorage.cs): a later item under the same id replaces the earlier one.
+    // The part's keyed stores (src/_/DictionaryStorage.cs, OrderStorage.cs): accounts and positions by id, orders by
+    // their unique id; the stream's updates are written into the stored items.
     public 낷.DictionaryStorage<ValvatixAccountSummary> AccountsProvider { get; } = new();
     public 낷.DictionaryStorage<ValvatixPosition> PositionsProvider { get; } = new();
-    public 낷.DictionaryStorage<ValvatixOrderResponse> OrdersProvider { get; } = new();
+    public 낷.OrderStorage OrdersProvider { get; } = new();
 
     /// <summary>True once the socket has closed or failed after a successful login.</summary>
     public bool NeedToDisconnect { get; private set; }
-
-    private sealed class Subscription
-    {
-        public ValvatixSymbol Symbol;
-        public readonly HashSet<SubscribeQuoteType> Types = new();
-        public bool SnapshotSent;
-    }
 
     #region Connection
 
@@ -231,6 +227,8 @@ internal class ValvatixClient
             case ServerMessage.PayloadOneofCase.OrderUpdateMulti:
                 foreach (var update in message.OrderUpdateMulti.Updates)
                     OnOrderUpdate(update);
+                foreach (var status in message.OrderUpdateMulti.Statuses)
+                    OnOrderStatus(status);
                 foreach (var trade in message.OrderUpdateMulti.Trades)
                     OnOrderTrade(trade);
                 break;
@@ -258,66 +256,37 @@ internal class ValvatixClient
 
     private void OnAccountPosition(AccountPosition position)
     {
-        var symbolId = ValvatixSymbol.CreateID(position.ExchangeId, position.ContractId, position.MarketId);
-        var net = position.Buys - position.Sells;
-        var item = new ValvatixPosition
-        {
-            PositionId = position.AccountId + Common.Literals.IdSeparator() + symbolId,
-            AccountId = position.AccountId,
-            SymbolId = symbolId,
-            Side = net >= 0 ? Side.Buy : Side.Sell,
-            Quantity = Math.Abs(net),
-            OpenPrice = ValvatixConverters.ToPrice(position.AverageOpenPrice) ?? 0,
-            OpenTime = ValvatixTimeUtil.ProtobufTimestampToUTC(position.Time),
-            UPL = position.Upl
-        };
-        PositionsProvider.낿(item.PositionId, item);
+        var positionId = ValvatixPosition.GetPositionId(position.AccountId, ValvatixSymbol.CreateID(position.ExchangeId, position.ContractId, position.MarketId));
+        if (!PositionsProvider.낿(positionId, out var item))
+            PositionsProvider.낿(positionId, item = new ValvatixPosition());
+        item.WriteFromPosition(position);
         positionHandlers?.Invoke(item);
     }
 
+    // An order's first report is a full update; its later status changes and fills are written into the stored order.
     private void OnOrderUpdate(OrderUpdate update)
     {
-        var status = (T4Proto.V1.Common.OrderStatus)update.Status;
-        var order = new ValvatixOrderResponse
-        {
-            Tag = update.Tag,
-            OrderId = update.UniqueId,
-            AccountId = update.AccountId,
-            SymbolId = ValvatixSymbol.CreateID(update.ExchangeId, update.ContractId, update.MarketId),
-            OrderStatus = ValvatixTypeConverters.ToOrderStatus(status, update.TotalFillVolume, update.CurrentVolume),
-            OriginalStatus = status.ToString(),
-            OrderTypeId = ValvatixTypeConverters.ToOrderTypeId(update.PriceType, update.TrailDistance is not null),
-            Side = update.BuySell == BuySell.Sell ? Side.Sell : Side.Buy,
-            TotalQuantity = update.CurrentVolume,
-            FilledQuantity = update.TotalFillVolume,
-            LastUpdateTime = ValvatixTimeUtil.ProtobufTimestampToUTC(update.Time),
-            LimitPrice = ValvatixConverters.ToPrice(update.LimitPrice),
-            StopPrice = ValvatixConverters.ToPrice(update.StopPrice),
-            TimeInForce = ValvatixTypeConverters.ToTimeInForce(update.TimeType),
-            TakeProfit = ValvatixConverters.ToPrice(update.TakeProfitOffset),
-            StopLoss = ValvatixConverters.ToPrice(update.StopLossOffset),
-            OrdersGroupId = update.ParentUniqueId
-        };
-        OrdersProvider.낿(order.OrderId, order);
+        if (!OrdersProvider.낿(update.UniqueId, out var order))
+            OrdersProvider.낿(update.UniqueId, order = new ValvatixOrderResponse());
+        order.WriteFromUpdate(update);
+        orderHandlers?.Invoke(order);
+    }
+
+    private void OnOrderStatus(OrderUpdateStatus status)
+    {
+        if (!OrdersProvider.낿(status.UniqueId, out var order))
+            return;
+        order.WriteFromUpdate(status);
         orderHandlers?.Invoke(order);
     }
 
     private void OnOrderTrade(OrderUpdateTrade trade)
     {
-        var item = new ValvatixTrade
-        {
-            TradeId = trade.TradeId,
-            OrderId = trade.UniqueId,
-            AccountId = trade.AccountId,
-            SymbolId = ValvatixSymbol.CreateID(trade.ExchangeId, trade.ContractId, trade.MarketId),
-            Price = ValvatixConverters.ToPrice(trade.Price),
-            Side = trade.BuySell == BuySell.Sell ? Side.Sell : Side.Buy,
-            OrderTypeId = ValvatixTypeConverters.ToOrderTypeId(trade.PriceType, false),
-            Quantity = trade.Volume,
-            DateTime = ValvatixTimeUtil.ProtobufTimestampToUTC(trade.Time),
-            PNL = trade.HasPnl ? trade.Pnl : null
-        };
-        tradeHandlers?.Invoke(item);
+        if (!OrdersProvider.낿(trade.UniqueId, out var order))
+            return;
+        order.WriteFromUpdate(trade);
+        orderHandlers?.Invoke(order);
+        tradeHandlers?.Invoke(new ValvatixTrade(order) { Quantity = trade.Volume, PNL = trade.HasPnl ? trade.Pnl : null });
     }
 
     public bool PlaceOrder(ValvatixSymbol symbol, string accountId, out string error, params OrderSubmit.Types.Order[] orders)
@@ -348,10 +317,14 @@ internal class ValvatixClient
     public void Subscribe(ValvatixSymbol symbol, SubscribeQuoteType type)
     {
         symbolsByMarketId[symbol.MarketID] = symbol;
-        var subscription = subscriptions.GetOrAdd(symbol.MarketID, _ => new Subscription { Symbol = symbol });
+        var subscription = subscriptions.GetOrAdd(symbol.MarketID, _ => new 낷.SymbolSubscription(symbol));
         bool changed;
         lock (subscription)
-            changed = subscription.Types.Add(type);
+        {
+            changed = !subscription.SubscribedQuoteTypes.Contains(type);
+            if (changed)
+                subscription.SubscribedQuoteTypes.Add(type);
+        }
         if (changed)
             Send(new MarketDepthSubscribe
             {
@@ -359,7 +332,7 @@ internal class ValvatixClient
                 ContractId = symbol.ContractID,
                 MarketId = symbol.MarketID,
                 Buffer = (int)T4Proto.V1.Common.DepthBuffer.Smart,
-                DepthLevels = (int)(subscription.Types.Contains(SubscribeQuoteType.Level2) ? T4Proto.V1.Common.DepthLevels.Normal : T4Proto.V1.Common.DepthLevels.BestOnly)
+                DepthLevels = (int)(subscription.SubscribedQuoteTypes.Contains(SubscribeQuoteType.Level2) ? T4Proto.V1.Common.DepthLevels.Normal : T4Proto.V1.Common.DepthLevels.BestOnly)
             }, out _);
     }
 
@@ -367,6 +340,7 @@ internal class ValvatixClient
     {
         if (!subscriptions.TryRemove(symbol.MarketID, out _))
             return;
+        booksSent.TryRemove(symbol.MarketID, out _);
         Send(new MarketDepthSubscribe
         {
             ExchangeId = symbol.ExchangeID,
@@ -382,7 +356,7 @@ internal class ValvatixClient
 
     public void StopMarketDataNoChange() => marketDataOn = false;
 
-    private bool TryGetSubscription(string marketId, out Subscription subscription)
+    private bool TryGetSubscription(string marketId, out 낷.SymbolSubscription subscription)
     {
         subscription = null;
         return marketDataOn && marketId is not null && subscriptions.TryGetValue(marketId, out subscription);
@@ -394,24 +368,21 @@ internal class ValvatixClient
             return;
 
         var time = ValvatixTimeUtil.ProtobufTimestampToUTC(depth.Time);
-        if (subscription.Types.Contains(SubscribeQuoteType.Quote) && depth.Bids.Count > 0 && depth.Offers.Count > 0)
+        // The subscription keeps the last quote: a book with one side only changes that side of it.
+        if (subscription.SubscribedQuoteTypes.Contains(SubscribeQuoteType.Quote) && (depth.Bids.Count > 0 || depth.Offers.Count > 0)
+            && subscription.TryUpdateQuote(
+                depth.Offers.Count > 0 ? ValvatixConverters.ToPrice(depth.Offers[0].Price) : null, depth.Offers.Count > 0 ? depth.Offers[0].Volume : null,
+                depth.Bids.Count > 0 ? ValvatixConverters.ToPrice(depth.Bids[0].Price) : null, depth.Bids.Count > 0 ? depth.Bids[0].Volume : null,
+                time, out var quote))
         {
-            quoteHandlers?.Invoke(subscription.Symbol, new MarketDataPriceLevel
-            {
-                Bid = ValvatixConverters.ToPrice(depth.Bids[0].Price) ?? double.NaN,
-                BidSize = depth.Bids[0].Volume,
-                Ask = ValvatixConverters.ToPrice(depth.Offers[0].Price) ?? double.NaN,
-                AskSize = depth.Offers[0].Volume,
-                Time = time
-            });
+            quoteHandlers?.Invoke(subscription.Symbol, quote);
         }
 
-        if (subscription.Types.Contains(SubscribeQuoteType.Level2))
+        if (subscription.SubscribedQuoteTypes.Contains(SubscribeQuoteType.Level2))
         {
             // The first book after subscribing is the whole book; later ones carry changed lines.
-            if (!subscription.SnapshotSent)
+            if (booksSent.TryAdd(depth.MarketId, 0))
             {
-                subscription.SnapshotSent = true;
                 domHandlers?.Invoke(subscription.Symbol, depth);
             }
             else
@@ -423,7 +394,7 @@ internal class ValvatixClient
 
     private void OnMarketDepthTrade(MarketDepthTrade trade)
     {
-        if (!TryGetSubscription(trade.MarketId, out var subscription) || !subscription.Types.Contains(SubscribeQuoteType.Last))
+        if (!TryGetSubscription(trade.MarketId, out var subscription) || !subscription.SubscribedQuoteTypes.Contains(SubscribeQuoteType.Last))
             return;
         lastHandlers?.Invoke(subscription.Symbol, trade, ValvatixTimeUtil.ProtobufTimestampToUTC(trade.Time));
     }

@@ -43,14 +43,6 @@ internal static class ValvatixTypeConverters
         _ => TimeType.GoodTillCancelled
     };
 
-    public static TimeInForce ToTimeInForce(TimeType timeType) => timeType switch
-    {
-        TimeType.Normal => TimeInForce.Day,
-        TimeType.ImmediateAndCancel => TimeInForce.IOC,
-        TimeType.FillOrKill => TimeInForce.FOK,
-        _ => TimeInForce.GoodTillCancel
-    };
-
     public static AggressorFlag ToAggressorFlag(BidOffer atBidOrOffer) => atBidOrOffer switch
     {
         // A trade at the bid was sold into; one at the offer was bought.
@@ -59,20 +51,32 @@ internal static class ValvatixTypeConverters
         _ => AggressorFlag.NotSet
     };
 
-    public static string ToOrderTypeId(PriceType priceType, bool trailing) => priceType switch
+    // The conversions the part's BrokerOrder (src/_) calls under this class's hidden name 낷낤.
+
+    /// <summary>The platform's status of an order from the broker's status and the change that made it.</summary>
+    public static OrderStatus 낿(T4Proto.V1.Common.OrderStatus status, OrderChange change) => status switch
+    {
+        T4Proto.V1.Common.OrderStatus.Working or T4Proto.V1.Common.OrderStatus.Held => OrderStatus.Opened,
+        // A finished order was filled when a trade finished it; otherwise it was pulled or expired.
+        T4Proto.V1.Common.OrderStatus.Finished => change is OrderChange.Trade or OrderChange.TradeCompleted ? OrderStatus.Filled : OrderStatus.Cancelled,
+        T4Proto.V1.Common.OrderStatus.Rejected => OrderStatus.Refused,
+        _ => OrderStatus.Unspecified
+    };
+
+    public static string 낿(PriceType priceType) => priceType switch
     {
         PriceType.Limit => OrderType.Limit,
-        PriceType.StopMarket => trailing ? OrderType.TrailingStop : OrderType.Stop,
+        PriceType.StopMarket => OrderType.Stop,
         PriceType.StopLimit => OrderType.StopLimit,
         _ => OrderType.Market
     };
 
-    public static OrderStatus ToOrderStatus(T4Proto.V1.Common.OrderStatus status, int filled, int total) => status switch
+    public static TimeInForce 낿(TimeType timeType) => timeType switch
     {
-        T4Proto.V1.Common.OrderStatus.Working or T4Proto.V1.Common.OrderStatus.Held => OrderStatus.Opened,
-        T4Proto.V1.Common.OrderStatus.Finished => filled > 0 && filled >= total ? OrderStatus.Filled : OrderStatus.Cancelled,
-        T4Proto.V1.Common.OrderStatus.Rejected => OrderStatus.Refused,
-        _ => OrderStatus.Unspecified
+        TimeType.Normal => TimeInForce.Day,
+        TimeType.ImmediateAndCancel => TimeInForce.IOC,
+        TimeType.FillOrKill => TimeInForce.FOK,
+        _ => TimeInForce.GoodTillCancel
     };
 }
 

@@ -21,6 +21,9 @@ internal class ValvatixExchange
 internal class ValvatixSymbol : MarketDefinition
 {
     public static string CreateID(string exchangeId, string contractId, string marketId) => BuildId(exchangeId, contractId, marketId);
+
+    // The same id builder under the name the part's src/_ classes call it by (this class is their symbol 낷남).
+    public static string 낿(string exchangeId, string contractId, string marketId) => BuildId(exchangeId, contractId, marketId);
 }
 
 /// <summary>A search hit: the REST market summary under the vendor's name.</summary>
@@ -31,58 +34,6 @@ internal class ValvatixSearchSymbol : MarketSummary
 /// <summary>One account's figures, kept up to date by the account stream (the part's AccountInfo).</summary>
 internal class ValvatixAccountSummary : AccountInfo
 {
-}
-
-/// <summary>A net position of one account in one market.</summary>
-internal class ValvatixPosition
-{
-    public string PositionId { get; set; }
-    public string AccountId { get; set; }
-    public string SymbolId { get; set; }
-    public Side Side { get; set; }
-    public double Quantity { get; set; }
-    public double OpenPrice { get; set; }
-    public DateTime OpenTime { get; set; }
-    public double UPL { get; set; }
-}
-
-/// <summary>An order as the broker last reported it.</summary>
-internal class ValvatixOrderResponse
-{
-    public string Tag { get; set; }
-    public string OrderId { get; set; }
-    public string AccountId { get; set; }
-    public string SymbolId { get; set; }
-    public OrderStatus OrderStatus { get; set; }
-    public string OriginalStatus { get; set; }
-    public string OrderTypeId { get; set; }
-    public Side Side { get; set; }
-    public double TotalQuantity { get; set; }
-    public double FilledQuantity { get; set; }
-    public DateTime LastUpdateTime { get; set; }
-    public double? LimitPrice { get; set; }
-    public double? StopPrice { get; set; }
-    public TimeInForce TimeInForce { get; set; }
-    /// <summary>Signed price offsets of the bracket legs, as PlaceOrder sent them.</summary>
-    public double? TakeProfit { get; set; }
-    public double? StopLoss { get; set; }
-    public string OrdersGroupId { get; set; }
-    public bool HasSlTp => TakeProfit.HasValue || StopLoss.HasValue;
-}
-
-/// <summary>A fill.</summary>
-internal class ValvatixTrade
-{
-    public string TradeId { get; set; }
-    public string OrderId { get; set; }
-    public string AccountId { get; set; }
-    public string SymbolId { get; set; }
-    public double? Price { get; set; }
-    public Side Side { get; set; }
-    public string OrderTypeId { get; set; }
-    public double Quantity { get; set; }
-    public DateTime DateTime { get; set; }
-    public double? PNL { get; set; }
 }
 
 /// <summary>The aggressor sides of the REST trade history (its "aggressorSide" texts).</summary>

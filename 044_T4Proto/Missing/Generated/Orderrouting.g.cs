@@ -53,35 +53,49 @@ namespace T4Proto.V1.Orderrouting {
             "CgVwdWxscxgGIAMoCzInLnQ0cHJvdG8udjEub3JkZXJyb3V0aW5nLk9yZGVy",
             "UHVsbC5QdWxsGhkKBFB1bGwSEQoJdW5pcXVlX2lkGAEgASgJIkkKCUNyZWF0",
             "ZVVEUxISCgpyZXF1ZXN0X2lkGAEgASgJEhMKC2V4Y2hhbmdlX2lkGAIgASgJ",
-            "EhMKC2NvbnRyYWN0X2lkGAMgASgJIqUFCgtPcmRlclVwZGF0ZRISCgphY2Nv",
+            "EhMKC2NvbnRyYWN0X2lkGAMgASgJIs4FCgtPcmRlclVwZGF0ZRISCgphY2Nv",
             "dW50X2lkGAEgASgJEhMKC2V4Y2hhbmdlX2lkGAIgASgJEhMKC2NvbnRyYWN0",
             "X2lkGAMgASgJEhEKCW1hcmtldF9pZBgEIAEoCRIRCgl1bmlxdWVfaWQYBSAB",
             "KAkSCwoDdGFnGAYgASgJEhgKEHBhcmVudF91bmlxdWVfaWQYByABKAkSLAoI",
             "YnV5X3NlbGwYCCABKA4yGi50NHByb3RvLnYxLmNvbW1vbi5CdXlTZWxsEjAK",
             "CnByaWNlX3R5cGUYCSABKA4yHC50NHByb3RvLnYxLmNvbW1vbi5QcmljZVR5",
             "cGUSLgoJdGltZV90eXBlGAogASgOMhsudDRwcm90by52MS5jb21tb24uVGlt",
-            "ZVR5cGUSDgoGc3RhdHVzGAsgASgFEhYKDmN1cnJlbnRfdm9sdW1lGAwgASgF",
-            "EhkKEXRvdGFsX2ZpbGxfdm9sdW1lGA0gASgFEi0KC2xpbWl0X3ByaWNlGA4g",
-            "ASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2USLAoKc3RvcF9wcmljZRgP",
-            "IAEoCzIYLnQ0cHJvdG8udjEuY29tbW9uLlByaWNlEjAKDnRyYWlsX2Rpc3Rh",
-            "bmNlGBAgASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2USNAoSdGFrZV9w",
-            "cm9maXRfb2Zmc2V0GBEgASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2US",
-            "MgoQc3RvcF9sb3NzX29mZnNldBgSIAEoCzIYLnQ0cHJvdG8udjEuY29tbW9u",
-            "LlByaWNlEhUKDXN0YXR1c19kZXRhaWwYEyABKAkSKAoEdGltZRgUIAEoCzIa",
-            "Lmdvb2dsZS5wcm90b2J1Zi5UaW1lc3RhbXAi6QIKEE9yZGVyVXBkYXRlVHJh",
-            "ZGUSEgoKYWNjb3VudF9pZBgBIAEoCRITCgtleGNoYW5nZV9pZBgCIAEoCRIT",
-            "Cgtjb250cmFjdF9pZBgDIAEoCRIRCgltYXJrZXRfaWQYBCABKAkSEQoJdW5p",
-            "cXVlX2lkGAUgASgJEhAKCHRyYWRlX2lkGAYgASgJEiwKCGJ1eV9zZWxsGAcg",
-            "ASgOMhoudDRwcm90by52MS5jb21tb24uQnV5U2VsbBIwCgpwcmljZV90eXBl",
-            "GAggASgOMhwudDRwcm90by52MS5jb21tb24uUHJpY2VUeXBlEg4KBnZvbHVt",
-            "ZRgJIAEoBRInCgVwcmljZRgKIAEoCzIYLnQ0cHJvdG8udjEuY29tbW9uLlBy",
-            "aWNlEgsKA3BubBgLIAEoARIPCgdoYXNfcG5sGAwgASgIEigKBHRpbWUYDSAB",
-            "KAsyGi5nb29nbGUucHJvdG9idWYuVGltZXN0YW1wIoQBChBPcmRlclVwZGF0",
-            "ZU11bHRpEjUKB3VwZGF0ZXMYASADKAsyJC50NHByb3RvLnYxLm9yZGVycm91",
-            "dGluZy5PcmRlclVwZGF0ZRI5CgZ0cmFkZXMYAiADKAsyKS50NHByb3RvLnYx",
-            "Lm9yZGVycm91dGluZy5PcmRlclVwZGF0ZVRyYWRlIhEKD09yZGVyQWN0aXZh",
-            "dGlvbiITChFPcmRlclVwZGF0ZUZhaWxlZEIaqgIXVDRQcm90by5WMS5PcmRl",
-            "cnJvdXRpbmdiBnByb3RvMw=="));
+            "ZVR5cGUSLgoGc3RhdHVzGAsgASgOMh4udDRwcm90by52MS5jb21tb24uT3Jk",
+            "ZXJTdGF0dXMSFgoOY3VycmVudF92b2x1bWUYDCABKAUSGQoRdG90YWxfZmls",
+            "bF92b2x1bWUYDSABKAUSNQoTY3VycmVudF9saW1pdF9wcmljZRgOIAEoCzIY",
+            "LnQ0cHJvdG8udjEuY29tbW9uLlByaWNlEjQKEmN1cnJlbnRfc3RvcF9wcmlj",
+            "ZRgPIAEoCzIYLnQ0cHJvdG8udjEuY29tbW9uLlByaWNlEjAKDnRyYWlsX2Rp",
+            "c3RhbmNlGBAgASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2USFQoNc3Rh",
+            "dHVzX2RldGFpbBgTIAEoCRIoCgR0aW1lGBQgASgLMhouZ29vZ2xlLnByb3Rv",
+            "YnVmLlRpbWVzdGFtcBIaChJleGVjdXRpbmdfZ3JvdXBfaWQYFSABKAkSFQoN",
+            "b3JkZXJzX2xpbmtlZBgWIAEoCRIuCgZjaGFuZ2UYFyABKA4yHi50NHByb3Rv",
+            "LnYxLmNvbW1vbi5PcmRlckNoYW5nZSKGAwoRT3JkZXJVcGRhdGVTdGF0dXMS",
+            "EgoKYWNjb3VudF9pZBgBIAEoCRITCgtleGNoYW5nZV9pZBgCIAEoCRITCgtj",
+            "b250cmFjdF9pZBgDIAEoCRIRCgltYXJrZXRfaWQYBCABKAkSEQoJdW5pcXVl",
+            "X2lkGAUgASgJEi4KBnN0YXR1cxgGIAEoDjIeLnQ0cHJvdG8udjEuY29tbW9u",
+            "Lk9yZGVyU3RhdHVzEi4KBmNoYW5nZRgHIAEoDjIeLnQ0cHJvdG8udjEuY29t",
+            "bW9uLk9yZGVyQ2hhbmdlEhYKDmN1cnJlbnRfdm9sdW1lGAggASgFEjUKE2N1",
+            "cnJlbnRfbGltaXRfcHJpY2UYCSABKAsyGC50NHByb3RvLnYxLmNvbW1vbi5Q",
+            "cmljZRI0ChJjdXJyZW50X3N0b3BfcHJpY2UYCiABKAsyGC50NHByb3RvLnYx",
+            "LmNvbW1vbi5QcmljZRIoCgR0aW1lGAsgASgLMhouZ29vZ2xlLnByb3RvYnVm",
+            "LlRpbWVzdGFtcCLkAwoQT3JkZXJVcGRhdGVUcmFkZRISCgphY2NvdW50X2lk",
+            "GAEgASgJEhMKC2V4Y2hhbmdlX2lkGAIgASgJEhMKC2NvbnRyYWN0X2lkGAMg",
+            "ASgJEhEKCW1hcmtldF9pZBgEIAEoCRIRCgl1bmlxdWVfaWQYBSABKAkSEAoI",
+            "dHJhZGVfaWQYBiABKAkSLAoIYnV5X3NlbGwYByABKA4yGi50NHByb3RvLnYx",
+            "LmNvbW1vbi5CdXlTZWxsEjAKCnByaWNlX3R5cGUYCCABKA4yHC50NHByb3Rv",
+            "LnYxLmNvbW1vbi5QcmljZVR5cGUSDgoGdm9sdW1lGAkgASgFEicKBXByaWNl",
+            "GAogASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2USCwoDcG5sGAsgASgB",
+            "Eg8KB2hhc19wbmwYDCABKAgSKAoEdGltZRgNIAEoCzIaLmdvb2dsZS5wcm90",
+            "b2J1Zi5UaW1lc3RhbXASLgoGc3RhdHVzGA4gASgOMh4udDRwcm90by52MS5j",
+            "b21tb24uT3JkZXJTdGF0dXMSLgoGY2hhbmdlGA8gASgOMh4udDRwcm90by52",
+            "MS5jb21tb24uT3JkZXJDaGFuZ2USGQoRdG90YWxfZmlsbF92b2x1bWUYECAB",
+            "KAUiwgEKEE9yZGVyVXBkYXRlTXVsdGkSNQoHdXBkYXRlcxgBIAMoCzIkLnQ0",
+            "cHJvdG8udjEub3JkZXJyb3V0aW5nLk9yZGVyVXBkYXRlEjkKBnRyYWRlcxgC",
+            "IAMoCzIpLnQ0cHJvdG8udjEub3JkZXJyb3V0aW5nLk9yZGVyVXBkYXRlVHJh",
+            "ZGUSPAoIc3RhdHVzZXMYAyADKAsyKi50NHByb3RvLnYxLm9yZGVycm91dGlu",
+            "Zy5PcmRlclVwZGF0ZVN0YXR1cyIRCg9PcmRlckFjdGl2YXRpb24iEwoRT3Jk",
+            "ZXJVcGRhdGVGYWlsZWRCGqoCF1Q0UHJvdG8uVjEuT3JkZXJyb3V0aW5nYgZw",
+            "cm90bzM="));
       descriptor = pbr::FileDescriptor.FromGeneratedCode(descriptorData,
           new pbr::FileDescriptor[] { global::Google.Protobuf.WellKnownTypes.TimestampReflection.Descriptor, global::T4Proto.V1.Common.CommonReflection.Descriptor, global::T4Proto.V1.Common.PriceReflection.Descriptor, },
           new pbr::GeneratedClrTypeInfo(null, null, new pbr::GeneratedClrTypeInfo[] {
@@ -89,9 +103,10 @@ namespace T4Proto.V1.Orderrouting {
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderRevise), global::T4Proto.V1.Orderrouting.OrderRevise.Parser, new[]{ "UserId", "AccountId", "ExchangeId", "ContractId", "MarketId", "Revisions" }, null, null, null, new pbr::GeneratedClrTypeInfo[] { new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderRevise.Types.Revise), global::T4Proto.V1.Orderrouting.OrderRevise.Types.Revise.Parser, new[]{ "UniqueId", "Volume", "LimitPrice", "StopPrice", "TrailPrice" }, null, null, null, null)}),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderPull), global::T4Proto.V1.Orderrouting.OrderPull.Parser, new[]{ "UserId", "AccountId", "ExchangeId", "ContractId", "MarketId", "Pulls" }, null, null, null, new pbr::GeneratedClrTypeInfo[] { new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderPull.Types.Pull), global::T4Proto.V1.Orderrouting.OrderPull.Types.Pull.Parser, new[]{ "UniqueId" }, null, null, null, null)}),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.CreateUDS), global::T4Proto.V1.Orderrouting.CreateUDS.Parser, new[]{ "RequestId", "ExchangeId", "ContractId" }, null, null, null, null),
-            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdate), global::T4Proto.V1.Orderrouting.OrderUpdate.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "Tag", "ParentUniqueId", "BuySell", "PriceType", "TimeType", "Status", "CurrentVolume", "TotalFillVolume", "LimitPrice", "StopPrice", "TrailDistance", "TakeProfitOffset", "StopLossOffset", "StatusDetail", "Time" }, null, null, null, null),
-            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateTrade), global::T4Proto.V1.Orderrouting.OrderUpdateTrade.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "TradeId", "BuySell", "PriceType", "Volume", "Price", "Pnl", "HasPnl", "Time" }, null, null, null, null),
-            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateMulti), global::T4Proto.V1.Orderrouting.OrderUpdateMulti.Parser, new[]{ "Updates", "Trades" }, null, null, null, null),
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdate), global::T4Proto.V1.Orderrouting.OrderUpdate.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "Tag", "ParentUniqueId", "BuySell", "PriceType", "TimeType", "Status", "CurrentVolume", "TotalFillVolume", "CurrentLimitPrice", "CurrentStopPrice", "TrailDistance", "StatusDetail", "Time", "ExecutingGroupId", "OrdersLinked", "Change" }, null, null, null, null),
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateStatus), global::T4Proto.V1.Orderrouting.OrderUpdateStatus.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "Status", "Change", "CurrentVolume", "CurrentLimitPrice", "CurrentStopPrice", "Time" }, null, null, null, null),
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateTrade), global::T4Proto.V1.Orderrouting.OrderUpdateTrade.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "TradeId", "BuySell", "PriceType", "Volume", "Price", "Pnl", "HasPnl", "Time", "Status", "Change", "TotalFillVolume" }, null, null, null, null),
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateMulti), global::T4Proto.V1.Orderrouting.OrderUpdateMulti.Parser, new[]{ "Updates", "Trades", "Statuses" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderActivation), global::T4Proto.V1.Orderrouting.OrderActivation.Parser, null, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateFailed), global::T4Proto.V1.Orderrouting.OrderUpdateFailed.Parser, null, null, null, null, null)
           }));
@@ -2652,13 +2667,14 @@ namespace T4Proto.V1.Orderrouting {
       status_ = other.status_;
       currentVolume_ = other.currentVolume_;
       totalFillVolume_ = other.totalFillVolume_;
-      limitPrice_ = other.limitPrice_ != null ? other.limitPrice_.Clone() : null;
-      stopPrice_ = other.stopPrice_ != null ? other.stopPrice_.Clone() : null;
+      currentLimitPrice_ = other.currentLimitPrice_ != null ? other.currentLimitPrice_.Clone() : null;
+      currentStopPrice_ = other.currentStopPrice_ != null ? other.currentStopPrice_.Clone() : null;
       trailDistance_ = other.trailDistance_ != null ? other.trailDistance_.Clone() : null;
-      takeProfitOffset_ = other.takeProfitOffset_ != null ? other.takeProfitOffset_.Clone() : null;
-      stopLossOffset_ = other.stopLossOffset_ != null ? other.stopLossOffset_.Clone() : null;
       statusDetail_ = other.statusDetail_;
       time_ = other.time_ != null ? other.time_.Clone() : null;
+      executingGroupId_ = other.executingGroupId_;
+      ordersLinked_ = other.ordersLinked_;
+      change_ = other.change_;
       _unknownFields = pb::UnknownFieldSet.Clone(other._unknownFields);
     }
 
@@ -2790,10 +2806,10 @@ namespace T4Proto.V1.Orderrouting {
 
     /// <summary>Field number for the "status" field.</summary>
     public const int StatusFieldNumber = 11;
-    private int status_;
+    private global::T4Proto.V1.Common.OrderStatus status_ = global::T4Proto.V1.Common.OrderStatus.None;
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public int Status {
+    public global::T4Proto.V1.Common.OrderStatus Status {
       get { return status_; }
       set {
         status_ = value;
@@ -2824,27 +2840,27 @@ namespace T4Proto.V1.Orderrouting {
       }
     }
 
-    /// <summary>Field number for the "limit_price" field.</summary>
-    public const int LimitPriceFieldNumber = 14;
-    private global::T4Proto.V1.Common.Price limitPrice_;
+    /// <summary>Field number for the "current_limit_price" field.</summary>
+    public const int CurrentLimitPriceFieldNumber = 14;
+    private global::T4Proto.V1.Common.Price currentLimitPrice_;
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.Price LimitPrice {
-      get { return limitPrice_; }
+    public global::T4Proto.V1.Common.Price CurrentLimitPrice {
+      get { return currentLimitPrice_; }
       set {
-        limitPrice_ = value;
+        currentLimitPrice_ = value;
       }
     }
 
-    /// <summary>Field number for the "stop_price" field.</summary>
-    public const int StopPriceFieldNumber = 15;
-    private global::T4Proto.V1.Common.Price stopPrice_;
+    /// <summary>Field number for the "current_stop_price" field.</summary>
+    public const int CurrentStopPriceFieldNumber = 15;
+    private global::T4Proto.V1.Common.Price currentStopPrice_;
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.Price StopPrice {
-      get { return stopPrice_; }
+    public global::T4Proto.V1.Common.Price CurrentStopPrice {
+      get { return currentStopPrice_; }
       set {
-        stopPrice_ = value;
+        currentStopPrice_ = value;
       }
     }
 
@@ -2857,30 +2873,6 @@ namespace T4Proto.V1.Orderrouting {
       get { return trailDistance_; }
       set {
         trailDistance_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "take_profit_offset" field.</summary>
-    public const int TakeProfitOffsetFieldNumber = 17;
-    private global::T4Proto.V1.Common.Price takeProfitOffset_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.Price TakeProfitOffset {
-      get { return takeProfitOffset_; }
-      set {
-        takeProfitOffset_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "stop_loss_offset" field.</summary>
-    public const int StopLossOffsetFieldNumber = 18;
-    private global::T4Proto.V1.Common.Price stopLossOffset_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.Price StopLossOffset {
-      get { return stopLossOffset_; }
-      set {
-        stopLossOffset_ = value;
       }
     }
 
@@ -2905,6 +2897,45 @@ namespace T4Proto.V1.Orderrouting {
       get { return time_; }
       set {
         time_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "executing_group_id" field.</summary>
+    public const int ExecutingGroupIdFieldNumber = 21;
+    private string executingGroupId_ = "";
+    /// <summary>
+    /// The group the order executes in, and the ids of the orders linked with it (its bracket legs), joined by '_'.
+    /// </summary>
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string ExecutingGroupId {
+      get { return executingGroupId_; }
+      set {
+        executingGroupId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "orders_linked" field.</summary>
+    public const int OrdersLinkedFieldNumber = 22;
+    private string ordersLinked_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string OrdersLinked {
+      get { return ordersLinked_; }
+      set {
+        ordersLinked_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "change" field.</summary>
+    public const int ChangeFieldNumber = 23;
+    private global::T4Proto.V1.Common.OrderChange change_ = global::T4Proto.V1.Common.OrderChange.None;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.OrderChange Change {
+      get { return change_; }
+      set {
+        change_ = value;
       }
     }
 
@@ -2936,13 +2967,14 @@ namespace T4Proto.V1.Orderrouting {
       if (Status != other.Status) return false;
       if (CurrentVolume != other.CurrentVolume) return false;
       if (TotalFillVolume != other.TotalFillVolume) return false;
-      if (!object.Equals(LimitPrice, other.LimitPrice)) return false;
-      if (!object.Equals(StopPrice, other.StopPrice)) return false;
+      if (!object.Equals(CurrentLimitPrice, other.CurrentLimitPrice)) return false;
+      if (!object.Equals(CurrentStopPrice, other.CurrentStopPrice)) return false;
       if (!object.Equals(TrailDistance, other.TrailDistance)) return false;
-      if (!object.Equals(TakeProfitOffset, other.TakeProfitOffset)) return false;
-      if (!object.Equals(StopLossOffset, other.StopLossOffset)) return false;
       if (StatusDetail != other.StatusDetail) return false;
       if (!object.Equals(Time, other.Time)) return false;
+      if (ExecutingGroupId != other.ExecutingGroupId) return false;
+      if (OrdersLinked != other.OrdersLinked) return false;
+      if (Change != other.Change) return false;
       return Equals(_unknownFields, other._unknownFields);
     }
 
@@ -2960,16 +2992,17 @@ namespace T4Proto.V1.Orderrouting {
       if (BuySell != global::T4Proto.V1.Common.BuySell.Undefined) hash ^= BuySell.GetHashCode();
       if (PriceType != global::T4Proto.V1.Common.PriceType.Market) hash ^= PriceType.GetHashCode();
       if (TimeType != global::T4Proto.V1.Common.TimeType.Normal) hash ^= TimeType.GetHashCode();
-      if (Status != 0) hash ^= Status.GetHashCode();
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) hash ^= Status.GetHashCode();
       if (CurrentVolume != 0) hash ^= CurrentVolume.GetHashCode();
       if (TotalFillVolume != 0) hash ^= TotalFillVolume.GetHashCode();
-      if (limitPrice_ != null) hash ^= LimitPrice.GetHashCode();
-      if (stopPrice_ != null) hash ^= StopPrice.GetHashCode();
+      if (currentLimitPrice_ != null) hash ^= CurrentLimitPrice.GetHashCode();
+      if (currentStopPrice_ != null) hash ^= CurrentStopPrice.GetHashCode();
       if (trailDistance_ != null) hash ^= TrailDistance.GetHashCode();
-      if (takeProfitOffset_ != null) hash ^= TakeProfitOffset.GetHashCode();
-      if (stopLossOffset_ != null) hash ^= StopLossOffset.GetHashCode();
       if (StatusDetail.Length != 0) hash ^= StatusDetail.GetHashCode();
       if (time_ != null) hash ^= Time.GetHashCode();
+      if (ExecutingGroupId.Length != 0) hash ^= ExecutingGroupId.GetHashCode();
+      if (OrdersLinked.Length != 0) hash ^= OrdersLinked.GetHashCode();
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) hash ^= Change.GetHashCode();
       if (_unknownFields != null) {
         hash ^= _unknownFields.GetHashCode();
       }
@@ -3028,9 +3061,9 @@ namespace T4Proto.V1.Orderrouting {
         output.WriteRawTag(80);
         output.WriteEnum((int) TimeType);
       }
-      if (Status != 0) {
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
         output.WriteRawTag(88);
-        output.WriteInt32(Status);
+        output.WriteEnum((int) Status);
       }
       if (CurrentVolume != 0) {
         output.WriteRawTag(96);
@@ -3040,25 +3073,17 @@ namespace T4Proto.V1.Orderrouting {
         output.WriteRawTag(104);
         output.WriteInt32(TotalFillVolume);
       }
-      if (limitPrice_ != null) {
+      if (currentLimitPrice_ != null) {
         output.WriteRawTag(114);
-        output.WriteMessage(LimitPrice);
+        output.WriteMessage(CurrentLimitPrice);
       }
-      if (stopPrice_ != null) {
+      if (currentStopPrice_ != null) {
         output.WriteRawTag(122);
-        output.WriteMessage(StopPrice);
+        output.WriteMessage(CurrentStopPrice);
       }
       if (trailDistance_ != null) {
         output.WriteRawTag(130, 1);
         output.WriteMessage(TrailDistance);
-      }
-      if (takeProfitOffset_ != null) {
-        output.WriteRawTag(138, 1);
-        output.WriteMessage(TakeProfitOffset);
-      }
-      if (stopLossOffset_ != null) {
-        output.WriteRawTag(146, 1);
-        output.WriteMessage(StopLossOffset);
       }
       if (StatusDetail.Length != 0) {
         output.WriteRawTag(154, 1);
@@ -3067,6 +3092,18 @@ namespace T4Proto.V1.Orderrouting {
       if (time_ != null) {
         output.WriteRawTag(162, 1);
         output.WriteMessage(Time);
+      }
+      if (ExecutingGroupId.Length != 0) {
+        output.WriteRawTag(170, 1);
+        output.WriteString(ExecutingGroupId);
+      }
+      if (OrdersLinked.Length != 0) {
+        output.WriteRawTag(178, 1);
+        output.WriteString(OrdersLinked);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(184, 1);
+        output.WriteEnum((int) Change);
       }
       if (_unknownFields != null) {
         _unknownFields.WriteTo(output);
@@ -3118,9 +3155,9 @@ namespace T4Proto.V1.Orderrouting {
         output.WriteRawTag(80);
         output.WriteEnum((int) TimeType);
       }
-      if (Status != 0) {
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
         output.WriteRawTag(88);
-        output.WriteInt32(Status);
+        output.WriteEnum((int) Status);
       }
       if (CurrentVolume != 0) {
         output.WriteRawTag(96);
@@ -3130,25 +3167,17 @@ namespace T4Proto.V1.Orderrouting {
         output.WriteRawTag(104);
         output.WriteInt32(TotalFillVolume);
       }
-      if (limitPrice_ != null) {
+      if (currentLimitPrice_ != null) {
         output.WriteRawTag(114);
-        output.WriteMessage(LimitPrice);
+        output.WriteMessage(CurrentLimitPrice);
       }
-      if (stopPrice_ != null) {
+      if (currentStopPrice_ != null) {
         output.WriteRawTag(122);
-        output.WriteMessage(StopPrice);
+        output.WriteMessage(CurrentStopPrice);
       }
       if (trailDistance_ != null) {
         output.WriteRawTag(130, 1);
         output.WriteMessage(TrailDistance);
-      }
-      if (takeProfitOffset_ != null) {
-        output.WriteRawTag(138, 1);
-        output.WriteMessage(TakeProfitOffset);
-      }
-      if (stopLossOffset_ != null) {
-        output.WriteRawTag(146, 1);
-        output.WriteMessage(StopLossOffset);
       }
       if (StatusDetail.Length != 0) {
         output.WriteRawTag(154, 1);
@@ -3157,6 +3186,18 @@ namespace T4Proto.V1.Orderrouting {
       if (time_ != null) {
         output.WriteRawTag(162, 1);
         output.WriteMessage(Time);
+      }
+      if (ExecutingGroupId.Length != 0) {
+        output.WriteRawTag(170, 1);
+        output.WriteString(ExecutingGroupId);
+      }
+      if (OrdersLinked.Length != 0) {
+        output.WriteRawTag(178, 1);
+        output.WriteString(OrdersLinked);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(184, 1);
+        output.WriteEnum((int) Change);
       }
       if (_unknownFields != null) {
         _unknownFields.WriteTo(ref output);
@@ -3198,8 +3239,8 @@ namespace T4Proto.V1.Orderrouting {
       if (TimeType != global::T4Proto.V1.Common.TimeType.Normal) {
         size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) TimeType);
       }
-      if (Status != 0) {
-        size += 1 + pb::CodedOutputStream.ComputeInt32Size(Status);
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Status);
       }
       if (CurrentVolume != 0) {
         size += 1 + pb::CodedOutputStream.ComputeInt32Size(CurrentVolume);
@@ -3207,26 +3248,29 @@ namespace T4Proto.V1.Orderrouting {
       if (TotalFillVolume != 0) {
         size += 1 + pb::CodedOutputStream.ComputeInt32Size(TotalFillVolume);
       }
-      if (limitPrice_ != null) {
-        size += 1 + pb::CodedOutputStream.ComputeMessageSize(LimitPrice);
+      if (currentLimitPrice_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentLimitPrice);
       }
-      if (stopPrice_ != null) {
-        size += 1 + pb::CodedOutputStream.ComputeMessageSize(StopPrice);
+      if (currentStopPrice_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentStopPrice);
       }
       if (trailDistance_ != null) {
         size += 2 + pb::CodedOutputStream.ComputeMessageSize(TrailDistance);
-      }
-      if (takeProfitOffset_ != null) {
-        size += 2 + pb::CodedOutputStream.ComputeMessageSize(TakeProfitOffset);
-      }
-      if (stopLossOffset_ != null) {
-        size += 2 + pb::CodedOutputStream.ComputeMessageSize(StopLossOffset);
       }
       if (StatusDetail.Length != 0) {
         size += 2 + pb::CodedOutputStream.ComputeStringSize(StatusDetail);
       }
       if (time_ != null) {
         size += 2 + pb::CodedOutputStream.ComputeMessageSize(Time);
+      }
+      if (ExecutingGroupId.Length != 0) {
+        size += 2 + pb::CodedOutputStream.ComputeStringSize(ExecutingGroupId);
+      }
+      if (OrdersLinked.Length != 0) {
+        size += 2 + pb::CodedOutputStream.ComputeStringSize(OrdersLinked);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        size += 2 + pb::CodedOutputStream.ComputeEnumSize((int) Change);
       }
       if (_unknownFields != null) {
         size += _unknownFields.CalculateSize();
@@ -3270,7 +3314,7 @@ namespace T4Proto.V1.Orderrouting {
       if (other.TimeType != global::T4Proto.V1.Common.TimeType.Normal) {
         TimeType = other.TimeType;
       }
-      if (other.Status != 0) {
+      if (other.Status != global::T4Proto.V1.Common.OrderStatus.None) {
         Status = other.Status;
       }
       if (other.CurrentVolume != 0) {
@@ -3279,35 +3323,23 @@ namespace T4Proto.V1.Orderrouting {
       if (other.TotalFillVolume != 0) {
         TotalFillVolume = other.TotalFillVolume;
       }
-      if (other.limitPrice_ != null) {
-        if (limitPrice_ == null) {
-          LimitPrice = new global::T4Proto.V1.Common.Price();
+      if (other.currentLimitPrice_ != null) {
+        if (currentLimitPrice_ == null) {
+          CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
         }
-        LimitPrice.MergeFrom(other.LimitPrice);
+        CurrentLimitPrice.MergeFrom(other.CurrentLimitPrice);
       }
-      if (other.stopPrice_ != null) {
-        if (stopPrice_ == null) {
-          StopPrice = new global::T4Proto.V1.Common.Price();
+      if (other.currentStopPrice_ != null) {
+        if (currentStopPrice_ == null) {
+          CurrentStopPrice = new global::T4Proto.V1.Common.Price();
         }
-        StopPrice.MergeFrom(other.StopPrice);
+        CurrentStopPrice.MergeFrom(other.CurrentStopPrice);
       }
       if (other.trailDistance_ != null) {
         if (trailDistance_ == null) {
           TrailDistance = new global::T4Proto.V1.Common.Price();
         }
         TrailDistance.MergeFrom(other.TrailDistance);
-      }
-      if (other.takeProfitOffset_ != null) {
-        if (takeProfitOffset_ == null) {
-          TakeProfitOffset = new global::T4Proto.V1.Common.Price();
-        }
-        TakeProfitOffset.MergeFrom(other.TakeProfitOffset);
-      }
-      if (other.stopLossOffset_ != null) {
-        if (stopLossOffset_ == null) {
-          StopLossOffset = new global::T4Proto.V1.Common.Price();
-        }
-        StopLossOffset.MergeFrom(other.StopLossOffset);
       }
       if (other.StatusDetail.Length != 0) {
         StatusDetail = other.StatusDetail;
@@ -3317,6 +3349,15 @@ namespace T4Proto.V1.Orderrouting {
           Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
         }
         Time.MergeFrom(other.Time);
+      }
+      if (other.ExecutingGroupId.Length != 0) {
+        ExecutingGroupId = other.ExecutingGroupId;
+      }
+      if (other.OrdersLinked.Length != 0) {
+        OrdersLinked = other.OrdersLinked;
+      }
+      if (other.Change != global::T4Proto.V1.Common.OrderChange.None) {
+        Change = other.Change;
       }
       _unknownFields = pb::UnknownFieldSet.MergeFrom(_unknownFields, other._unknownFields);
     }
@@ -3378,7 +3419,7 @@ namespace T4Proto.V1.Orderrouting {
             break;
           }
           case 88: {
-            Status = input.ReadInt32();
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
             break;
           }
           case 96: {
@@ -3390,17 +3431,17 @@ namespace T4Proto.V1.Orderrouting {
             break;
           }
           case 114: {
-            if (limitPrice_ == null) {
-              LimitPrice = new global::T4Proto.V1.Common.Price();
+            if (currentLimitPrice_ == null) {
+              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
             }
-            input.ReadMessage(LimitPrice);
+            input.ReadMessage(CurrentLimitPrice);
             break;
           }
           case 122: {
-            if (stopPrice_ == null) {
-              StopPrice = new global::T4Proto.V1.Common.Price();
+            if (currentStopPrice_ == null) {
+              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
             }
-            input.ReadMessage(StopPrice);
+            input.ReadMessage(CurrentStopPrice);
             break;
           }
           case 130: {
@@ -3408,20 +3449,6 @@ namespace T4Proto.V1.Orderrouting {
               TrailDistance = new global::T4Proto.V1.Common.Price();
             }
             input.ReadMessage(TrailDistance);
-            break;
-          }
-          case 138: {
-            if (takeProfitOffset_ == null) {
-              TakeProfitOffset = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(TakeProfitOffset);
-            break;
-          }
-          case 146: {
-            if (stopLossOffset_ == null) {
-              StopLossOffset = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(StopLossOffset);
             break;
           }
           case 154: {
@@ -3433,6 +3460,18 @@ namespace T4Proto.V1.Orderrouting {
               Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
             }
             input.ReadMessage(Time);
+            break;
+          }
+          case 170: {
+            ExecutingGroupId = input.ReadString();
+            break;
+          }
+          case 178: {
+            OrdersLinked = input.ReadString();
+            break;
+          }
+          case 184: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
             break;
           }
         }
@@ -3495,7 +3534,7 @@ namespace T4Proto.V1.Orderrouting {
             break;
           }
           case 88: {
-            Status = input.ReadInt32();
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
             break;
           }
           case 96: {
@@ -3507,17 +3546,17 @@ namespace T4Proto.V1.Orderrouting {
             break;
           }
           case 114: {
-            if (limitPrice_ == null) {
-              LimitPrice = new global::T4Proto.V1.Common.Price();
+            if (currentLimitPrice_ == null) {
+              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
             }
-            input.ReadMessage(LimitPrice);
+            input.ReadMessage(CurrentLimitPrice);
             break;
           }
           case 122: {
-            if (stopPrice_ == null) {
-              StopPrice = new global::T4Proto.V1.Common.Price();
+            if (currentStopPrice_ == null) {
+              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
             }
-            input.ReadMessage(StopPrice);
+            input.ReadMessage(CurrentStopPrice);
             break;
           }
           case 130: {
@@ -3527,25 +3566,618 @@ namespace T4Proto.V1.Orderrouting {
             input.ReadMessage(TrailDistance);
             break;
           }
-          case 138: {
-            if (takeProfitOffset_ == null) {
-              TakeProfitOffset = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(TakeProfitOffset);
-            break;
-          }
-          case 146: {
-            if (stopLossOffset_ == null) {
-              StopLossOffset = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(StopLossOffset);
-            break;
-          }
           case 154: {
             StatusDetail = input.ReadString();
             break;
           }
           case 162: {
+            if (time_ == null) {
+              Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
+            }
+            input.ReadMessage(Time);
+            break;
+          }
+          case 170: {
+            ExecutingGroupId = input.ReadString();
+            break;
+          }
+          case 178: {
+            OrdersLinked = input.ReadString();
+            break;
+          }
+          case 184: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
+            break;
+          }
+        }
+      }
+    }
+    #endif
+
+  }
+
+  [global::System.Diagnostics.DebuggerDisplayAttribute("{ToString(),nq}")]
+  public sealed partial class OrderUpdateStatus : pb::IMessage<OrderUpdateStatus>
+  #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+      , pb::IBufferMessage
+  #endif
+  {
+    private static readonly pb::MessageParser<OrderUpdateStatus> _parser = new pb::MessageParser<OrderUpdateStatus>(() => new OrderUpdateStatus());
+    private pb::UnknownFieldSet _unknownFields;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public static pb::MessageParser<OrderUpdateStatus> Parser { get { return _parser; } }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public static pbr::MessageDescriptor Descriptor {
+      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[5]; }
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    pbr::MessageDescriptor pb::IMessage.Descriptor {
+      get { return Descriptor; }
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public OrderUpdateStatus() {
+      OnConstruction();
+    }
+
+    partial void OnConstruction();
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public OrderUpdateStatus(OrderUpdateStatus other) : this() {
+      accountId_ = other.accountId_;
+      exchangeId_ = other.exchangeId_;
+      contractId_ = other.contractId_;
+      marketId_ = other.marketId_;
+      uniqueId_ = other.uniqueId_;
+      status_ = other.status_;
+      change_ = other.change_;
+      currentVolume_ = other.currentVolume_;
+      currentLimitPrice_ = other.currentLimitPrice_ != null ? other.currentLimitPrice_.Clone() : null;
+      currentStopPrice_ = other.currentStopPrice_ != null ? other.currentStopPrice_.Clone() : null;
+      time_ = other.time_ != null ? other.time_.Clone() : null;
+      _unknownFields = pb::UnknownFieldSet.Clone(other._unknownFields);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public OrderUpdateStatus Clone() {
+      return new OrderUpdateStatus(this);
+    }
+
+    /// <summary>Field number for the "account_id" field.</summary>
+    public const int AccountIdFieldNumber = 1;
+    private string accountId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string AccountId {
+      get { return accountId_; }
+      set {
+        accountId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "exchange_id" field.</summary>
+    public const int ExchangeIdFieldNumber = 2;
+    private string exchangeId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string ExchangeId {
+      get { return exchangeId_; }
+      set {
+        exchangeId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "contract_id" field.</summary>
+    public const int ContractIdFieldNumber = 3;
+    private string contractId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string ContractId {
+      get { return contractId_; }
+      set {
+        contractId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "market_id" field.</summary>
+    public const int MarketIdFieldNumber = 4;
+    private string marketId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string MarketId {
+      get { return marketId_; }
+      set {
+        marketId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "unique_id" field.</summary>
+    public const int UniqueIdFieldNumber = 5;
+    private string uniqueId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string UniqueId {
+      get { return uniqueId_; }
+      set {
+        uniqueId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "status" field.</summary>
+    public const int StatusFieldNumber = 6;
+    private global::T4Proto.V1.Common.OrderStatus status_ = global::T4Proto.V1.Common.OrderStatus.None;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.OrderStatus Status {
+      get { return status_; }
+      set {
+        status_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "change" field.</summary>
+    public const int ChangeFieldNumber = 7;
+    private global::T4Proto.V1.Common.OrderChange change_ = global::T4Proto.V1.Common.OrderChange.None;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.OrderChange Change {
+      get { return change_; }
+      set {
+        change_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "current_volume" field.</summary>
+    public const int CurrentVolumeFieldNumber = 8;
+    private int currentVolume_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public int CurrentVolume {
+      get { return currentVolume_; }
+      set {
+        currentVolume_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "current_limit_price" field.</summary>
+    public const int CurrentLimitPriceFieldNumber = 9;
+    private global::T4Proto.V1.Common.Price currentLimitPrice_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.Price CurrentLimitPrice {
+      get { return currentLimitPrice_; }
+      set {
+        currentLimitPrice_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "current_stop_price" field.</summary>
+    public const int CurrentStopPriceFieldNumber = 10;
+    private global::T4Proto.V1.Common.Price currentStopPrice_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.Price CurrentStopPrice {
+      get { return currentStopPrice_; }
+      set {
+        currentStopPrice_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "time" field.</summary>
+    public const int TimeFieldNumber = 11;
+    private global::Google.Protobuf.WellKnownTypes.Timestamp time_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::Google.Protobuf.WellKnownTypes.Timestamp Time {
+      get { return time_; }
+      set {
+        time_ = value;
+      }
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public override bool Equals(object other) {
+      return Equals(other as OrderUpdateStatus);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public bool Equals(OrderUpdateStatus other) {
+      if (ReferenceEquals(other, null)) {
+        return false;
+      }
+      if (ReferenceEquals(other, this)) {
+        return true;
+      }
+      if (AccountId != other.AccountId) return false;
+      if (ExchangeId != other.ExchangeId) return false;
+      if (ContractId != other.ContractId) return false;
+      if (MarketId != other.MarketId) return false;
+      if (UniqueId != other.UniqueId) return false;
+      if (Status != other.Status) return false;
+      if (Change != other.Change) return false;
+      if (CurrentVolume != other.CurrentVolume) return false;
+      if (!object.Equals(CurrentLimitPrice, other.CurrentLimitPrice)) return false;
+      if (!object.Equals(CurrentStopPrice, other.CurrentStopPrice)) return false;
+      if (!object.Equals(Time, other.Time)) return false;
+      return Equals(_unknownFields, other._unknownFields);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public override int GetHashCode() {
+      int hash = 1;
+      if (AccountId.Length != 0) hash ^= AccountId.GetHashCode();
+      if (ExchangeId.Length != 0) hash ^= ExchangeId.GetHashCode();
+      if (ContractId.Length != 0) hash ^= ContractId.GetHashCode();
+      if (MarketId.Length != 0) hash ^= MarketId.GetHashCode();
+      if (UniqueId.Length != 0) hash ^= UniqueId.GetHashCode();
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) hash ^= Status.GetHashCode();
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) hash ^= Change.GetHashCode();
+      if (CurrentVolume != 0) hash ^= CurrentVolume.GetHashCode();
+      if (currentLimitPrice_ != null) hash ^= CurrentLimitPrice.GetHashCode();
+      if (currentStopPrice_ != null) hash ^= CurrentStopPrice.GetHashCode();
+      if (time_ != null) hash ^= Time.GetHashCode();
+      if (_unknownFields != null) {
+        hash ^= _unknownFields.GetHashCode();
+      }
+      return hash;
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public override string ToString() {
+      return pb::JsonFormatter.ToDiagnosticString(this);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public void WriteTo(pb::CodedOutputStream output) {
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+      output.WriteRawMessage(this);
+    #else
+      if (AccountId.Length != 0) {
+        output.WriteRawTag(10);
+        output.WriteString(AccountId);
+      }
+      if (ExchangeId.Length != 0) {
+        output.WriteRawTag(18);
+        output.WriteString(ExchangeId);
+      }
+      if (ContractId.Length != 0) {
+        output.WriteRawTag(26);
+        output.WriteString(ContractId);
+      }
+      if (MarketId.Length != 0) {
+        output.WriteRawTag(34);
+        output.WriteString(MarketId);
+      }
+      if (UniqueId.Length != 0) {
+        output.WriteRawTag(42);
+        output.WriteString(UniqueId);
+      }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        output.WriteRawTag(48);
+        output.WriteEnum((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(56);
+        output.WriteEnum((int) Change);
+      }
+      if (CurrentVolume != 0) {
+        output.WriteRawTag(64);
+        output.WriteInt32(CurrentVolume);
+      }
+      if (currentLimitPrice_ != null) {
+        output.WriteRawTag(74);
+        output.WriteMessage(CurrentLimitPrice);
+      }
+      if (currentStopPrice_ != null) {
+        output.WriteRawTag(82);
+        output.WriteMessage(CurrentStopPrice);
+      }
+      if (time_ != null) {
+        output.WriteRawTag(90);
+        output.WriteMessage(Time);
+      }
+      if (_unknownFields != null) {
+        _unknownFields.WriteTo(output);
+      }
+    #endif
+    }
+
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    void pb::IBufferMessage.InternalWriteTo(ref pb::WriteContext output) {
+      if (AccountId.Length != 0) {
+        output.WriteRawTag(10);
+        output.WriteString(AccountId);
+      }
+      if (ExchangeId.Length != 0) {
+        output.WriteRawTag(18);
+        output.WriteString(ExchangeId);
+      }
+      if (ContractId.Length != 0) {
+        output.WriteRawTag(26);
+        output.WriteString(ContractId);
+      }
+      if (MarketId.Length != 0) {
+        output.WriteRawTag(34);
+        output.WriteString(MarketId);
+      }
+      if (UniqueId.Length != 0) {
+        output.WriteRawTag(42);
+        output.WriteString(UniqueId);
+      }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        output.WriteRawTag(48);
+        output.WriteEnum((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(56);
+        output.WriteEnum((int) Change);
+      }
+      if (CurrentVolume != 0) {
+        output.WriteRawTag(64);
+        output.WriteInt32(CurrentVolume);
+      }
+      if (currentLimitPrice_ != null) {
+        output.WriteRawTag(74);
+        output.WriteMessage(CurrentLimitPrice);
+      }
+      if (currentStopPrice_ != null) {
+        output.WriteRawTag(82);
+        output.WriteMessage(CurrentStopPrice);
+      }
+      if (time_ != null) {
+        output.WriteRawTag(90);
+        output.WriteMessage(Time);
+      }
+      if (_unknownFields != null) {
+        _unknownFields.WriteTo(ref output);
+      }
+    }
+    #endif
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public int CalculateSize() {
+      int size = 0;
+      if (AccountId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(AccountId);
+      }
+      if (ExchangeId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(ExchangeId);
+      }
+      if (ContractId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(ContractId);
+      }
+      if (MarketId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(MarketId);
+      }
+      if (UniqueId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(UniqueId);
+      }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Change);
+      }
+      if (CurrentVolume != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeInt32Size(CurrentVolume);
+      }
+      if (currentLimitPrice_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentLimitPrice);
+      }
+      if (currentStopPrice_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentStopPrice);
+      }
+      if (time_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(Time);
+      }
+      if (_unknownFields != null) {
+        size += _unknownFields.CalculateSize();
+      }
+      return size;
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public void MergeFrom(OrderUpdateStatus other) {
+      if (other == null) {
+        return;
+      }
+      if (other.AccountId.Length != 0) {
+        AccountId = other.AccountId;
+      }
+      if (other.ExchangeId.Length != 0) {
+        ExchangeId = other.ExchangeId;
+      }
+      if (other.ContractId.Length != 0) {
+        ContractId = other.ContractId;
+      }
+      if (other.MarketId.Length != 0) {
+        MarketId = other.MarketId;
+      }
+      if (other.UniqueId.Length != 0) {
+        UniqueId = other.UniqueId;
+      }
+      if (other.Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        Status = other.Status;
+      }
+      if (other.Change != global::T4Proto.V1.Common.OrderChange.None) {
+        Change = other.Change;
+      }
+      if (other.CurrentVolume != 0) {
+        CurrentVolume = other.CurrentVolume;
+      }
+      if (other.currentLimitPrice_ != null) {
+        if (currentLimitPrice_ == null) {
+          CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
+        }
+        CurrentLimitPrice.MergeFrom(other.CurrentLimitPrice);
+      }
+      if (other.currentStopPrice_ != null) {
+        if (currentStopPrice_ == null) {
+          CurrentStopPrice = new global::T4Proto.V1.Common.Price();
+        }
+        CurrentStopPrice.MergeFrom(other.CurrentStopPrice);
+      }
+      if (other.time_ != null) {
+        if (time_ == null) {
+          Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
+        }
+        Time.MergeFrom(other.Time);
+      }
+      _unknownFields = pb::UnknownFieldSet.MergeFrom(_unknownFields, other._unknownFields);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public void MergeFrom(pb::CodedInputStream input) {
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+      input.ReadRawMessage(this);
+    #else
+      uint tag;
+      while ((tag = input.ReadTag()) != 0) {
+      if ((tag & 7) == 4) {
+        // Abort on any end group tag.
+        return;
+      }
+      switch(tag) {
+          default:
+            _unknownFields = pb::UnknownFieldSet.MergeFieldFrom(_unknownFields, input);
+            break;
+          case 10: {
+            AccountId = input.ReadString();
+            break;
+          }
+          case 18: {
+            ExchangeId = input.ReadString();
+            break;
+          }
+          case 26: {
+            ContractId = input.ReadString();
+            break;
+          }
+          case 34: {
+            MarketId = input.ReadString();
+            break;
+          }
+          case 42: {
+            UniqueId = input.ReadString();
+            break;
+          }
+          case 48: {
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
+            break;
+          }
+          case 56: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
+            break;
+          }
+          case 64: {
+            CurrentVolume = input.ReadInt32();
+            break;
+          }
+          case 74: {
+            if (currentLimitPrice_ == null) {
+              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentLimitPrice);
+            break;
+          }
+          case 82: {
+            if (currentStopPrice_ == null) {
+              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentStopPrice);
+            break;
+          }
+          case 90: {
+            if (time_ == null) {
+              Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
+            }
+            input.ReadMessage(Time);
+            break;
+          }
+        }
+      }
+    #endif
+    }
+
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    void pb::IBufferMessage.InternalMergeFrom(ref pb::ParseContext input) {
+      uint tag;
+      while ((tag = input.ReadTag()) != 0) {
+      if ((tag & 7) == 4) {
+        // Abort on any end group tag.
+        return;
+      }
+      switch(tag) {
+          default:
+            _unknownFields = pb::UnknownFieldSet.MergeFieldFrom(_unknownFields, ref input);
+            break;
+          case 10: {
+            AccountId = input.ReadString();
+            break;
+          }
+          case 18: {
+            ExchangeId = input.ReadString();
+            break;
+          }
+          case 26: {
+            ContractId = input.ReadString();
+            break;
+          }
+          case 34: {
+            MarketId = input.ReadString();
+            break;
+          }
+          case 42: {
+            UniqueId = input.ReadString();
+            break;
+          }
+          case 48: {
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
+            break;
+          }
+          case 56: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
+            break;
+          }
+          case 64: {
+            CurrentVolume = input.ReadInt32();
+            break;
+          }
+          case 74: {
+            if (currentLimitPrice_ == null) {
+              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentLimitPrice);
+            break;
+          }
+          case 82: {
+            if (currentStopPrice_ == null) {
+              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentStopPrice);
+            break;
+          }
+          case 90: {
             if (time_ == null) {
               Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
             }
@@ -3574,7 +4206,7 @@ namespace T4Proto.V1.Orderrouting {
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
     public static pbr::MessageDescriptor Descriptor {
-      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[5]; }
+      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[6]; }
     }
 
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -3607,6 +4239,9 @@ namespace T4Proto.V1.Orderrouting {
       pnl_ = other.pnl_;
       hasPnl_ = other.hasPnl_;
       time_ = other.time_ != null ? other.time_.Clone() : null;
+      status_ = other.status_;
+      change_ = other.change_;
+      totalFillVolume_ = other.totalFillVolume_;
       _unknownFields = pb::UnknownFieldSet.Clone(other._unknownFields);
     }
 
@@ -3772,6 +4407,42 @@ namespace T4Proto.V1.Orderrouting {
       }
     }
 
+    /// <summary>Field number for the "status" field.</summary>
+    public const int StatusFieldNumber = 14;
+    private global::T4Proto.V1.Common.OrderStatus status_ = global::T4Proto.V1.Common.OrderStatus.None;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.OrderStatus Status {
+      get { return status_; }
+      set {
+        status_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "change" field.</summary>
+    public const int ChangeFieldNumber = 15;
+    private global::T4Proto.V1.Common.OrderChange change_ = global::T4Proto.V1.Common.OrderChange.None;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.OrderChange Change {
+      get { return change_; }
+      set {
+        change_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "total_fill_volume" field.</summary>
+    public const int TotalFillVolumeFieldNumber = 16;
+    private int totalFillVolume_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public int TotalFillVolume {
+      get { return totalFillVolume_; }
+      set {
+        totalFillVolume_ = value;
+      }
+    }
+
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
     public override bool Equals(object other) {
@@ -3800,6 +4471,9 @@ namespace T4Proto.V1.Orderrouting {
       if (!pbc::ProtobufEqualityComparers.BitwiseDoubleEqualityComparer.Equals(Pnl, other.Pnl)) return false;
       if (HasPnl != other.HasPnl) return false;
       if (!object.Equals(Time, other.Time)) return false;
+      if (Status != other.Status) return false;
+      if (Change != other.Change) return false;
+      if (TotalFillVolume != other.TotalFillVolume) return false;
       return Equals(_unknownFields, other._unknownFields);
     }
 
@@ -3820,6 +4494,9 @@ namespace T4Proto.V1.Orderrouting {
       if (Pnl != 0D) hash ^= pbc::ProtobufEqualityComparers.BitwiseDoubleEqualityComparer.GetHashCode(Pnl);
       if (HasPnl != false) hash ^= HasPnl.GetHashCode();
       if (time_ != null) hash ^= Time.GetHashCode();
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) hash ^= Status.GetHashCode();
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) hash ^= Change.GetHashCode();
+      if (TotalFillVolume != 0) hash ^= TotalFillVolume.GetHashCode();
       if (_unknownFields != null) {
         hash ^= _unknownFields.GetHashCode();
       }
@@ -3890,6 +4567,18 @@ namespace T4Proto.V1.Orderrouting {
         output.WriteRawTag(106);
         output.WriteMessage(Time);
       }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        output.WriteRawTag(112);
+        output.WriteEnum((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(120);
+        output.WriteEnum((int) Change);
+      }
+      if (TotalFillVolume != 0) {
+        output.WriteRawTag(128, 1);
+        output.WriteInt32(TotalFillVolume);
+      }
       if (_unknownFields != null) {
         _unknownFields.WriteTo(output);
       }
@@ -3952,6 +4641,18 @@ namespace T4Proto.V1.Orderrouting {
         output.WriteRawTag(106);
         output.WriteMessage(Time);
       }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        output.WriteRawTag(112);
+        output.WriteEnum((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(120);
+        output.WriteEnum((int) Change);
+      }
+      if (TotalFillVolume != 0) {
+        output.WriteRawTag(128, 1);
+        output.WriteInt32(TotalFillVolume);
+      }
       if (_unknownFields != null) {
         _unknownFields.WriteTo(ref output);
       }
@@ -4000,6 +4701,15 @@ namespace T4Proto.V1.Orderrouting {
       }
       if (time_ != null) {
         size += 1 + pb::CodedOutputStream.ComputeMessageSize(Time);
+      }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Change);
+      }
+      if (TotalFillVolume != 0) {
+        size += 2 + pb::CodedOutputStream.ComputeInt32Size(TotalFillVolume);
       }
       if (_unknownFields != null) {
         size += _unknownFields.CalculateSize();
@@ -4058,6 +4768,15 @@ namespace T4Proto.V1.Orderrouting {
         }
         Time.MergeFrom(other.Time);
       }
+      if (other.Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        Status = other.Status;
+      }
+      if (other.Change != global::T4Proto.V1.Common.OrderChange.None) {
+        Change = other.Change;
+      }
+      if (other.TotalFillVolume != 0) {
+        TotalFillVolume = other.TotalFillVolume;
+      }
       _unknownFields = pb::UnknownFieldSet.MergeFrom(_unknownFields, other._unknownFields);
     }
 
@@ -4133,6 +4852,18 @@ namespace T4Proto.V1.Orderrouting {
               Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
             }
             input.ReadMessage(Time);
+            break;
+          }
+          case 112: {
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
+            break;
+          }
+          case 120: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
+            break;
+          }
+          case 128: {
+            TotalFillVolume = input.ReadInt32();
             break;
           }
         }
@@ -4212,6 +4943,18 @@ namespace T4Proto.V1.Orderrouting {
             input.ReadMessage(Time);
             break;
           }
+          case 112: {
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
+            break;
+          }
+          case 120: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
+            break;
+          }
+          case 128: {
+            TotalFillVolume = input.ReadInt32();
+            break;
+          }
         }
       }
     }
@@ -4219,6 +4962,9 @@ namespace T4Proto.V1.Orderrouting {
 
   }
 
+  /// <summary>
+  /// Read in this order: full updates, then status changes, then fills.
+  /// </summary>
   [global::System.Diagnostics.DebuggerDisplayAttribute("{ToString(),nq}")]
   public sealed partial class OrderUpdateMulti : pb::IMessage<OrderUpdateMulti>
   #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
@@ -4234,7 +4980,7 @@ namespace T4Proto.V1.Orderrouting {
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
     public static pbr::MessageDescriptor Descriptor {
-      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[6]; }
+      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[7]; }
     }
 
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -4256,6 +5002,7 @@ namespace T4Proto.V1.Orderrouting {
     public OrderUpdateMulti(OrderUpdateMulti other) : this() {
       updates_ = other.updates_.Clone();
       trades_ = other.trades_.Clone();
+      statuses_ = other.statuses_.Clone();
       _unknownFields = pb::UnknownFieldSet.Clone(other._unknownFields);
     }
 
@@ -4287,6 +5034,17 @@ namespace T4Proto.V1.Orderrouting {
       get { return trades_; }
     }
 
+    /// <summary>Field number for the "statuses" field.</summary>
+    public const int StatusesFieldNumber = 3;
+    private static readonly pb::FieldCodec<global::T4Proto.V1.Orderrouting.OrderUpdateStatus> _repeated_statuses_codec
+        = pb::FieldCodec.ForMessage(26, global::T4Proto.V1.Orderrouting.OrderUpdateStatus.Parser);
+    private readonly pbc::RepeatedField<global::T4Proto.V1.Orderrouting.OrderUpdateStatus> statuses_ = new pbc::RepeatedField<global::T4Proto.V1.Orderrouting.OrderUpdateStatus>();
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public pbc::RepeatedField<global::T4Proto.V1.Orderrouting.OrderUpdateStatus> Statuses {
+      get { return statuses_; }
+    }
+
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
     public override bool Equals(object other) {
@@ -4304,6 +5062,7 @@ namespace T4Proto.V1.Orderrouting {
       }
       if(!updates_.Equals(other.updates_)) return false;
       if(!trades_.Equals(other.trades_)) return false;
+      if(!statuses_.Equals(other.statuses_)) return false;
       return Equals(_unknownFields, other._unknownFields);
     }
 
@@ -4313,6 +5072,7 @@ namespace T4Proto.V1.Orderrouting {
       int hash = 1;
       hash ^= updates_.GetHashCode();
       hash ^= trades_.GetHashCode();
+      hash ^= statuses_.GetHashCode();
       if (_unknownFields != null) {
         hash ^= _unknownFields.GetHashCode();
       }
@@ -4333,6 +5093,7 @@ namespace T4Proto.V1.Orderrouting {
     #else
       updates_.WriteTo(output, _repeated_updates_codec);
       trades_.WriteTo(output, _repeated_trades_codec);
+      statuses_.WriteTo(output, _repeated_statuses_codec);
       if (_unknownFields != null) {
         _unknownFields.WriteTo(output);
       }
@@ -4345,6 +5106,7 @@ namespace T4Proto.V1.Orderrouting {
     void pb::IBufferMessage.InternalWriteTo(ref pb::WriteContext output) {
       updates_.WriteTo(ref output, _repeated_updates_codec);
       trades_.WriteTo(ref output, _repeated_trades_codec);
+      statuses_.WriteTo(ref output, _repeated_statuses_codec);
       if (_unknownFields != null) {
         _unknownFields.WriteTo(ref output);
       }
@@ -4357,6 +5119,7 @@ namespace T4Proto.V1.Orderrouting {
       int size = 0;
       size += updates_.CalculateSize(_repeated_updates_codec);
       size += trades_.CalculateSize(_repeated_trades_codec);
+      size += statuses_.CalculateSize(_repeated_statuses_codec);
       if (_unknownFields != null) {
         size += _unknownFields.CalculateSize();
       }
@@ -4371,6 +5134,7 @@ namespace T4Proto.V1.Orderrouting {
       }
       updates_.Add(other.updates_);
       trades_.Add(other.trades_);
+      statuses_.Add(other.statuses_);
       _unknownFields = pb::UnknownFieldSet.MergeFrom(_unknownFields, other._unknownFields);
     }
 
@@ -4398,6 +5162,10 @@ namespace T4Proto.V1.Orderrouting {
             trades_.AddEntriesFrom(input, _repeated_trades_codec);
             break;
           }
+          case 26: {
+            statuses_.AddEntriesFrom(input, _repeated_statuses_codec);
+            break;
+          }
         }
       }
     #endif
@@ -4423,6 +5191,10 @@ namespace T4Proto.V1.Orderrouting {
           }
           case 18: {
             trades_.AddEntriesFrom(ref input, _repeated_trades_codec);
+            break;
+          }
+          case 26: {
+            statuses_.AddEntriesFrom(ref input, _repeated_statuses_codec);
             break;
           }
         }

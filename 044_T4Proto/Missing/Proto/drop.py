@@ -1,7 +1,7 @@
 # Drops from protoc's output the generated bodies of the types the part's own files already hold (their reflection
 # entries stay). Run after protoc: python3 Proto/drop.py
 import re, sys
-drop = {"Common.g.cs": ["BuySell", "BidOffer", "ActivationType", "AccountStatus"],
+drop = {"Common.g.cs": ["BuySell", "BidOffer", "ActivationType", "AccountStatus", "OrderStatus", "OrderChange"],
         "Account.g.cs": ["AccountDetails", "AccountPositionProfit", "AccountSnapshotMessage"],
         "Market.g.cs": ["MarketHighLow", "MarketPriceLimits"],
         "Orderrouting.g.cs": ["OrderActivation", "OrderUpdateFailed"],

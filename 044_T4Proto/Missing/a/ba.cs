@@ -14,4 +14,9 @@ internal static class ba
     internal static string 냂너() => "{냂너}";
     internal static string 냂난() => "{냂난}";
     internal static string 냂냣() => "{냂냣}";
+    // OrderStorage's (src/_/OrderStorage.cs) order types of a group's take-profit and stop-loss legs, and the separator
+    // of its group id.
+    internal static string 납냦() => "{납냦}";
+    internal static string 납냳() => "{납냳}";
+    internal static string 냂낷() => "{냂낷}";
 }

@@ -42,10 +42,7 @@ internal class BrokerOrder : 낷냸
     /// </summary>
     internal void WriteFromUpdate(T4Proto.V1.Orderrouting.OrderUpdate order)
     {
-        // MarketId must hold at least one '_' with text after it, since the second part is read
-        // with no length check; an id without it throws IndexOutOfRangeException.
-        var marketIdSplit = order.MarketId.Split(new[] { '_' }, StringSplitOptions.RemoveEmptyEntries);
-        var symbolId = 낷남.낿(order.ExchangeId, marketIdSplit[1], order.MarketId);
+        var symbolId = 낷남.낿(order.ExchangeId, order.ContractId, order.MarketId);
 
         AccountId = order.AccountId;
         OrderId = order.UniqueId;
