@@ -35,8 +35,18 @@ public sealed class BrokerFixture : IDisposable
 
     internal ValvatixClient Connect(out string error)
     {
-        var client = new ValvatixClient(Firm, User, Password, ValvatixEnvironment.Demo());
-        return client.TestConnection(CancellationToken.None, out error) ? client : null;
+        // WebSocket4Net now and then never opens a loopback socket (the client then waits its 60 s): a connection not
+        // made in 15 s is made again.
+        error = null;
+        for (var attempt = 0; attempt < 3; attempt++)
+        {
+            var client = new ValvatixClient(Firm, User, Password, ValvatixEnvironment.Demo());
+            using var timeout = new CancellationTokenSource(TimeSpan.FromSeconds(15));
+            if (client.TestConnection(timeout.Token, out error))
+                return client;
+            client.Close();
+        }
+        return null;
     }
 
     internal static void WaitFor(Func<bool> condition, string what)
