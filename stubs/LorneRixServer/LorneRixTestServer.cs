@@ -3,7 +3,8 @@
 // firm, user and password; the REST token; account subscription (details, figures, positions); market-depth
 // subscriptions (book snapshot, then published books, trades and session high/low); order submit (a full order update;
 // market orders fill level by level against the book, each fill an order trade update with the order's status and
-// filled volume so far; bracket legs are held, linked with the main order), revise and pull (status updates); heartbeat echo.
+// filled volume so far; bracket legs are held, linked with the main order), revise and pull (status updates); a position's
+// P/L (from its average open price and the price of the book it would close at) with each position change and book; heartbeat echo.
 // REST (bearer token from the socket): /markets/exchanges, /markets/search, /markets/definition, /chart/tradehistory
 // (the trades added, in US Central time) and /chart/barchart (those trades aggregated into bars of the asked period).
 using System.Collections.Concurrent;
@@ -112,6 +113,10 @@ public sealed class LorneRixTestServer : IDisposable
             market.Bids.Clear(); market.Bids.AddRange(bids);
             market.Offers.Clear(); market.Offers.AddRange(offers);
         }
+        // The accounts' positions in the market are valued at the new book.
+        foreach (var (key, position) in positions.Where(p => p.Key.EndsWith("/" + marketId)))
+            foreach (var session in sessions.Keys.Where(s => s.Accounts))
+                SendProfit(session, key[..key.LastIndexOf('/')], market, position);
         return Publish(marketId, new ServerMessage { MarketDepth = Depth(market) });
     }
 
@@ -169,6 +174,7 @@ public sealed class LorneRixTestServer : IDisposable
         public WebSocket Socket;
         public readonly SemaphoreSlim SendLock = new(1, 1);
         public bool LoggedIn;
+        public bool Accounts;
         public readonly ConcurrentDictionary<string, byte> Depth = new();
 
         public void Send(ServerMessage message)
@@ -218,6 +224,7 @@ public sealed class LorneRixTestServer : IDisposable
 
             case ClientMessage.PayloadOneofCase.AccountSubscribe:
                 if (!session.LoggedIn) break;
+                session.Accounts = true;
                 lock (accounts)
                 {
                     foreach (var details in accounts)
@@ -361,6 +368,7 @@ public sealed class LorneRixTestServer : IDisposable
             _ => main.BuySell == BuySell.Buy ? (filled, 0, cost) : (0, filled, cost),
             (_, p) => main.BuySell == BuySell.Buy ? (p.Buys + filled, p.Sells, p.Cost + cost) : (p.Buys, p.Sells + filled, p.Cost + cost));
         SendPosition(session, submit.AccountId, market, position);
+        SendProfit(session, submit.AccountId, market, position);
     }
 
     private void Flatten(Session session, string accountId, Market market)
@@ -381,6 +389,26 @@ public sealed class LorneRixTestServer : IDisposable
                 AccountId = accountId, ExchangeId = market.ExchangeId, ContractId = market.ContractId, MarketId = market.MarketId,
                 Buys = position.Buys, Sells = position.Sells, AverageOpenPrice = P(volume == 0 ? 0 : position.Cost / volume),
                 Time = Timestamp.FromDateTime(DateTime.UtcNow)
+            }
+        });
+    }
+
+    /// <summary>An open position's P/L: its net volume valued from its average open price to the best price it would close at.</summary>
+    private static void SendProfit(Session session, string accountId, Market market, (int Buys, int Sells, decimal Cost) position)
+    {
+        var net = position.Buys - position.Sells;
+        (decimal Price, int Volume)[] closeSide;
+        lock (market)
+            closeSide = (net > 0 ? market.Bids : market.Offers).ToArray();
+        if (net == 0 || closeSide.Length == 0)
+            return;
+        var open = position.Cost / (position.Buys + position.Sells);
+        session.Send(new ServerMessage
+        {
+            AccountPositionProfit = new AccountPositionProfit
+            {
+                AccountId = accountId, ExchangeId = market.ExchangeId, ContractId = market.ContractId, MarketId = market.MarketId,
+                Upl = (double)(net * (closeSide[0].Price - open)) * market.TickValue / market.MinPriceIncrement
             }
         });
     }

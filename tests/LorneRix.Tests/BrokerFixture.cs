@@ -49,6 +49,9 @@ public sealed class BrokerFixture : IDisposable
         return null;
     }
 
+    /// <summary>Sets the March contract's book as it was at the start (tests that read or trade against it begin so).</summary>
+    public void ResetBook() => Server.PublishDepth(Es, new[] { (5000.00m, 3), (4999.75m, 5) }, new[] { (5000.25m, 2), (5000.50m, 4) });
+
     internal static void WaitFor(Func<bool> condition, string what)
         => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 

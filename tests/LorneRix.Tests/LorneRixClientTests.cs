@@ -74,6 +74,7 @@ public sealed class LorneRixClientTests
         try
         {
             var symbol = Es(client);
+            fixture.ResetBook();
             var quotes = new List<MarketDataPriceLevel>();
             var snapshots = new List<MarketDepth>();
             var updates = new List<MarketDepth>();
@@ -195,7 +196,7 @@ public sealed class LorneRixClientTests
             Assert.Equal(("ACC1", "Demo account", 50000d), (account.Id, account.Name, account.Balance));
 
             var symbol = Es(client);
-            fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5000.00m, 3), (4999.75m, 5) }, new[] { (5000.25m, 2), (5000.50m, 4) });
+            fixture.ResetBook();
             var fills = new List<ValvatixTrade>();
             var positions = new List<ValvatixPosition>();
             var orders = new List<ValvatixOrderResponse>();
@@ -229,7 +230,7 @@ public sealed class LorneRixClientTests
         try
         {
             var symbol = Es(client);
-            fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5000.00m, 3), (4999.75m, 5) }, new[] { (5000.25m, 2), (5000.50m, 4) });
+            fixture.ResetBook();
             var states = new List<(OrderStatus, double, double?)>();
             var fills = new List<(double, double?)>();
             var positions = new List<double>();
@@ -244,6 +245,33 @@ public sealed class LorneRixClientTests
             Assert.Equal(new (OrderStatus, double, double?)[] { (OrderStatus.Opened, 0, null), (OrderStatus.Opened, 2, 5000.25), (OrderStatus.Filled, 3, 5000.5) }, states);
             Assert.Equal(new (double, double?)[] { (2, 5000.25), (1, 5000.5) }, fills);
             Assert.Equal(3, positions.Single());
+
+            Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);
+            BrokerFixture.WaitFor(() => positions.Count > 1, "the flat position");
+        }
+        finally { client.Close(); }
+    }
+
+    [Fact]
+    public void Position_PnL_IsTheBrokersValueAtTheBook()
+    {
+        var client = Connect();
+        try
+        {
+            var symbol = Es(client);
+            fixture.ResetBook();
+            var positions = new List<ValvatixPosition>();
+            client.Subscribe((ValvatixPosition p) => { lock (positions) positions.Add(p); });
+
+            // Bought 3 for 15001.00 (2 at 5000.25, 1 at 5000.50), valued at the best bid: 3 x 5000.00 is 1.00 less, 4 ticks
+            // of 12.50; at a bid of 5001.00 it is 2.00 more.
+            var order = new OrderSubmit.Types.Order { BuySell = BuySell.Buy, PriceType = T4Proto.V1.Common.PriceType.Market, Volume = 3, Tag = "m3" };
+            Assert.True(client.PlaceOrder(symbol, "ACC1", out var error, order), error);
+            BrokerFixture.WaitFor(() => positions.Count > 0, "the position");
+            var position = positions[0];
+            BrokerFixture.WaitFor(() => position.UPL == -50, "the position's P/L");
+            fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5001.00m, 3) }, new[] { (5001.25m, 2) });
+            BrokerFixture.WaitFor(() => position.UPL == 100, "the P/L at the new book");
 
             Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);
             BrokerFixture.WaitFor(() => positions.Count > 1, "the flat position");

@@ -224,6 +224,9 @@ internal class ValvatixClient
             case ServerMessage.PayloadOneofCase.AccountPosition:
                 OnAccountPosition(message.AccountPosition);
                 break;
+            case ServerMessage.PayloadOneofCase.AccountPositionProfit:
+                OnAccountPositionProfit(message.AccountPositionProfit);
+                break;
             case ServerMessage.PayloadOneofCase.OrderUpdateMulti:
                 foreach (var update in message.OrderUpdateMulti.Updates)
                     OnOrderUpdate(update);
@@ -261,6 +264,15 @@ internal class ValvatixClient
             PositionsProvider.낿(positionId, item = new ValvatixPosition());
         item.WriteFromPosition(position);
         positionHandlers?.Invoke(item);
+    }
+
+    private void OnAccountPositionProfit(AccountPositionProfit profit)
+    {
+        var positionId = ValvatixPosition.GetPositionId(profit.AccountId, ValvatixSymbol.CreateID(profit.ExchangeId, profit.ContractId, profit.MarketId));
+        if (!PositionsProvider.낿(positionId, out var item))
+            return;
+        // The vendor's CalculatePnL reads the position's P/L from the store.
+        item.WriteFromProfit(profit);
     }
 
     // An order's first report is a full update; its later status changes and fills are written into the stored order.

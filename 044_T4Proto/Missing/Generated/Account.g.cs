@@ -45,16 +45,15 @@ namespace T4Proto.V1.Account {
             "cBITCgtwcmV2X21hcmdpbhgVIAEoARILCgNycGwYFiABKAESEAoIc2hvcnRf",
             "bXAYFyABKAESMAoGc3RhdHVzGBggASgOMiAudDRwcm90by52MS5jb21tb24u",
             "QWNjb3VudFN0YXR1cyI9Cg1BY2NvdW50UHJvZml0EhIKCmFjY291bnRfaWQY",
-            "ASABKAkSCwoDdXBsGAIgASgBEgsKA3JwbBgDIAEoASL5AQoPQWNjb3VudFBv",
+            "ASABKAkSCwoDdXBsGAIgASgBEgsKA3JwbBgDIAEoASLfAQoPQWNjb3VudFBv",
             "c2l0aW9uEhIKCmFjY291bnRfaWQYASABKAkSEwoLZXhjaGFuZ2VfaWQYAiAB",
             "KAkSEwoLY29udHJhY3RfaWQYAyABKAkSEQoJbWFya2V0X2lkGAQgASgJEgwK",
             "BGJ1eXMYBSABKAUSDQoFc2VsbHMYBiABKAUSNAoSYXZlcmFnZV9vcGVuX3By",
-            "aWNlGAcgASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2USCwoDdXBsGAgg",
-            "ASgBEgsKA3JwbBgJIAEoARIoCgR0aW1lGAogASgLMhouZ29vZ2xlLnByb3Rv",
-            "YnVmLlRpbWVzdGFtcCI3Cg9BY2NvdW50Q3VycmVuY3kSEgoKYWNjb3VudF9p",
-            "ZBgBIAEoCRIQCghjdXJyZW5jeRgCIAEoCSIXChVBY2NvdW50UG9zaXRpb25Q",
-            "cm9maXQiGAoWQWNjb3VudFNuYXBzaG90TWVzc2FnZUIVqgISVDRQcm90by5W",
-            "MS5BY2NvdW50YgZwcm90bzM="));
+            "aWNlGAcgASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2USKAoEdGltZRgK",
+            "IAEoCzIaLmdvb2dsZS5wcm90b2J1Zi5UaW1lc3RhbXAiNwoPQWNjb3VudEN1",
+            "cnJlbmN5EhIKCmFjY291bnRfaWQYASABKAkSEAoIY3VycmVuY3kYAiABKAki",
+            "FwoVQWNjb3VudFBvc2l0aW9uUHJvZml0IhgKFkFjY291bnRTbmFwc2hvdE1l",
+            "c3NhZ2VCFaoCElQ0UHJvdG8uVjEuQWNjb3VudGIGcHJvdG8z"));
       descriptor = pbr::FileDescriptor.FromGeneratedCode(descriptorData,
           new pbr::FileDescriptor[] { global::Google.Protobuf.WellKnownTypes.TimestampReflection.Descriptor, global::T4Proto.V1.Common.CommonReflection.Descriptor, global::T4Proto.V1.Common.PriceReflection.Descriptor, },
           new pbr::GeneratedClrTypeInfo(null, null, new pbr::GeneratedClrTypeInfo[] {
@@ -62,7 +61,7 @@ namespace T4Proto.V1.Account {
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountDetails), global::T4Proto.V1.Account.AccountDetails.Parser, null, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountUpdate), global::T4Proto.V1.Account.AccountUpdate.Parser, new[]{ "AccountId", "Balance", "AlertingMargin", "AlertingTime", "BaseMargin", "DayMargin", "FeesAndCommissions", "FilledDelta", "FullMargin", "ImportedNetLiq", "ImportedNetLiqDate", "LongMp", "Margin", "MarginTime", "Mp", "OvernightUpl", "Premium", "PreTradeMargin", "PrevImportedNetLiq", "PrevImportedNetLiqDate", "PrevMargin", "Rpl", "ShortMp", "Status" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountProfit), global::T4Proto.V1.Account.AccountProfit.Parser, new[]{ "AccountId", "Upl", "Rpl" }, null, null, null, null),
-            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountPosition), global::T4Proto.V1.Account.AccountPosition.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "Buys", "Sells", "AverageOpenPrice", "Upl", "Rpl", "Time" }, null, null, null, null),
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountPosition), global::T4Proto.V1.Account.AccountPosition.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "Buys", "Sells", "AverageOpenPrice", "Time" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountCurrency), global::T4Proto.V1.Account.AccountCurrency.Parser, new[]{ "AccountId", "Currency" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountPositionProfit), global::T4Proto.V1.Account.AccountPositionProfit.Parser, null, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Account.AccountSnapshotMessage), global::T4Proto.V1.Account.AccountSnapshotMessage.Parser, null, null, null, null, null)
@@ -1733,8 +1732,6 @@ namespace T4Proto.V1.Account {
       buys_ = other.buys_;
       sells_ = other.sells_;
       averageOpenPrice_ = other.averageOpenPrice_ != null ? other.averageOpenPrice_.Clone() : null;
-      upl_ = other.upl_;
-      rpl_ = other.rpl_;
       time_ = other.time_ != null ? other.time_.Clone() : null;
       _unknownFields = pb::UnknownFieldSet.Clone(other._unknownFields);
     }
@@ -1829,30 +1826,6 @@ namespace T4Proto.V1.Account {
       }
     }
 
-    /// <summary>Field number for the "upl" field.</summary>
-    public const int UplFieldNumber = 8;
-    private double upl_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public double Upl {
-      get { return upl_; }
-      set {
-        upl_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "rpl" field.</summary>
-    public const int RplFieldNumber = 9;
-    private double rpl_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public double Rpl {
-      get { return rpl_; }
-      set {
-        rpl_ = value;
-      }
-    }
-
     /// <summary>Field number for the "time" field.</summary>
     public const int TimeFieldNumber = 10;
     private global::Google.Protobuf.WellKnownTypes.Timestamp time_;
@@ -1887,8 +1860,6 @@ namespace T4Proto.V1.Account {
       if (Buys != other.Buys) return false;
       if (Sells != other.Sells) return false;
       if (!object.Equals(AverageOpenPrice, other.AverageOpenPrice)) return false;
-      if (!pbc::ProtobufEqualityComparers.BitwiseDoubleEqualityComparer.Equals(Upl, other.Upl)) return false;
-      if (!pbc::ProtobufEqualityComparers.BitwiseDoubleEqualityComparer.Equals(Rpl, other.Rpl)) return false;
       if (!object.Equals(Time, other.Time)) return false;
       return Equals(_unknownFields, other._unknownFields);
     }
@@ -1904,8 +1875,6 @@ namespace T4Proto.V1.Account {
       if (Buys != 0) hash ^= Buys.GetHashCode();
       if (Sells != 0) hash ^= Sells.GetHashCode();
       if (averageOpenPrice_ != null) hash ^= AverageOpenPrice.GetHashCode();
-      if (Upl != 0D) hash ^= pbc::ProtobufEqualityComparers.BitwiseDoubleEqualityComparer.GetHashCode(Upl);
-      if (Rpl != 0D) hash ^= pbc::ProtobufEqualityComparers.BitwiseDoubleEqualityComparer.GetHashCode(Rpl);
       if (time_ != null) hash ^= Time.GetHashCode();
       if (_unknownFields != null) {
         hash ^= _unknownFields.GetHashCode();
@@ -1953,14 +1922,6 @@ namespace T4Proto.V1.Account {
         output.WriteRawTag(58);
         output.WriteMessage(AverageOpenPrice);
       }
-      if (Upl != 0D) {
-        output.WriteRawTag(65);
-        output.WriteDouble(Upl);
-      }
-      if (Rpl != 0D) {
-        output.WriteRawTag(73);
-        output.WriteDouble(Rpl);
-      }
       if (time_ != null) {
         output.WriteRawTag(82);
         output.WriteMessage(Time);
@@ -2003,14 +1964,6 @@ namespace T4Proto.V1.Account {
         output.WriteRawTag(58);
         output.WriteMessage(AverageOpenPrice);
       }
-      if (Upl != 0D) {
-        output.WriteRawTag(65);
-        output.WriteDouble(Upl);
-      }
-      if (Rpl != 0D) {
-        output.WriteRawTag(73);
-        output.WriteDouble(Rpl);
-      }
       if (time_ != null) {
         output.WriteRawTag(82);
         output.WriteMessage(Time);
@@ -2045,12 +1998,6 @@ namespace T4Proto.V1.Account {
       }
       if (averageOpenPrice_ != null) {
         size += 1 + pb::CodedOutputStream.ComputeMessageSize(AverageOpenPrice);
-      }
-      if (Upl != 0D) {
-        size += 1 + 8;
-      }
-      if (Rpl != 0D) {
-        size += 1 + 8;
       }
       if (time_ != null) {
         size += 1 + pb::CodedOutputStream.ComputeMessageSize(Time);
@@ -2090,12 +2037,6 @@ namespace T4Proto.V1.Account {
           AverageOpenPrice = new global::T4Proto.V1.Common.Price();
         }
         AverageOpenPrice.MergeFrom(other.AverageOpenPrice);
-      }
-      if (other.Upl != 0D) {
-        Upl = other.Upl;
-      }
-      if (other.Rpl != 0D) {
-        Rpl = other.Rpl;
       }
       if (other.time_ != null) {
         if (time_ == null) {
@@ -2153,14 +2094,6 @@ namespace T4Proto.V1.Account {
             input.ReadMessage(AverageOpenPrice);
             break;
           }
-          case 65: {
-            Upl = input.ReadDouble();
-            break;
-          }
-          case 73: {
-            Rpl = input.ReadDouble();
-            break;
-          }
           case 82: {
             if (time_ == null) {
               Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
@@ -2216,14 +2149,6 @@ namespace T4Proto.V1.Account {
               AverageOpenPrice = new global::T4Proto.V1.Common.Price();
             }
             input.ReadMessage(AverageOpenPrice);
-            break;
-          }
-          case 65: {
-            Upl = input.ReadDouble();
-            break;
-          }
-          case 73: {
-            Rpl = input.ReadDouble();
             break;
           }
           case 82: {

@@ -69,32 +69,32 @@ namespace T4Proto.V1.Orderrouting {
             "dHVzX2RldGFpbBgTIAEoCRIoCgR0aW1lGBQgASgLMhouZ29vZ2xlLnByb3Rv",
             "YnVmLlRpbWVzdGFtcBIaChJleGVjdXRpbmdfZ3JvdXBfaWQYFSABKAkSFQoN",
             "b3JkZXJzX2xpbmtlZBgWIAEoCRIuCgZjaGFuZ2UYFyABKA4yHi50NHByb3Rv",
-            "LnYxLmNvbW1vbi5PcmRlckNoYW5nZSKGAwoRT3JkZXJVcGRhdGVTdGF0dXMS",
-            "EgoKYWNjb3VudF9pZBgBIAEoCRITCgtleGNoYW5nZV9pZBgCIAEoCRITCgtj",
-            "b250cmFjdF9pZBgDIAEoCRIRCgltYXJrZXRfaWQYBCABKAkSEQoJdW5pcXVl",
-            "X2lkGAUgASgJEi4KBnN0YXR1cxgGIAEoDjIeLnQ0cHJvdG8udjEuY29tbW9u",
-            "Lk9yZGVyU3RhdHVzEi4KBmNoYW5nZRgHIAEoDjIeLnQ0cHJvdG8udjEuY29t",
-            "bW9uLk9yZGVyQ2hhbmdlEhYKDmN1cnJlbnRfdm9sdW1lGAggASgFEjUKE2N1",
-            "cnJlbnRfbGltaXRfcHJpY2UYCSABKAsyGC50NHByb3RvLnYxLmNvbW1vbi5Q",
-            "cmljZRI0ChJjdXJyZW50X3N0b3BfcHJpY2UYCiABKAsyGC50NHByb3RvLnYx",
-            "LmNvbW1vbi5QcmljZRIoCgR0aW1lGAsgASgLMhouZ29vZ2xlLnByb3RvYnVm",
-            "LlRpbWVzdGFtcCLkAwoQT3JkZXJVcGRhdGVUcmFkZRISCgphY2NvdW50X2lk",
-            "GAEgASgJEhMKC2V4Y2hhbmdlX2lkGAIgASgJEhMKC2NvbnRyYWN0X2lkGAMg",
-            "ASgJEhEKCW1hcmtldF9pZBgEIAEoCRIRCgl1bmlxdWVfaWQYBSABKAkSEAoI",
-            "dHJhZGVfaWQYBiABKAkSLAoIYnV5X3NlbGwYByABKA4yGi50NHByb3RvLnYx",
-            "LmNvbW1vbi5CdXlTZWxsEjAKCnByaWNlX3R5cGUYCCABKA4yHC50NHByb3Rv",
-            "LnYxLmNvbW1vbi5QcmljZVR5cGUSDgoGdm9sdW1lGAkgASgFEicKBXByaWNl",
-            "GAogASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2USCwoDcG5sGAsgASgB",
-            "Eg8KB2hhc19wbmwYDCABKAgSKAoEdGltZRgNIAEoCzIaLmdvb2dsZS5wcm90",
-            "b2J1Zi5UaW1lc3RhbXASLgoGc3RhdHVzGA4gASgOMh4udDRwcm90by52MS5j",
-            "b21tb24uT3JkZXJTdGF0dXMSLgoGY2hhbmdlGA8gASgOMh4udDRwcm90by52",
-            "MS5jb21tb24uT3JkZXJDaGFuZ2USGQoRdG90YWxfZmlsbF92b2x1bWUYECAB",
-            "KAUiwgEKEE9yZGVyVXBkYXRlTXVsdGkSNQoHdXBkYXRlcxgBIAMoCzIkLnQ0",
-            "cHJvdG8udjEub3JkZXJyb3V0aW5nLk9yZGVyVXBkYXRlEjkKBnRyYWRlcxgC",
-            "IAMoCzIpLnQ0cHJvdG8udjEub3JkZXJyb3V0aW5nLk9yZGVyVXBkYXRlVHJh",
-            "ZGUSPAoIc3RhdHVzZXMYAyADKAsyKi50NHByb3RvLnYxLm9yZGVycm91dGlu",
-            "Zy5PcmRlclVwZGF0ZVN0YXR1cyIRCg9PcmRlckFjdGl2YXRpb24iEwoRT3Jk",
-            "ZXJVcGRhdGVGYWlsZWRCGqoCF1Q0UHJvdG8uVjEuT3JkZXJyb3V0aW5nYgZw",
+            "LnYxLmNvbW1vbi5PcmRlckNoYW5nZSLkAwoQT3JkZXJVcGRhdGVUcmFkZRIS",
+            "CgphY2NvdW50X2lkGAEgASgJEhMKC2V4Y2hhbmdlX2lkGAIgASgJEhMKC2Nv",
+            "bnRyYWN0X2lkGAMgASgJEhEKCW1hcmtldF9pZBgEIAEoCRIRCgl1bmlxdWVf",
+            "aWQYBSABKAkSEAoIdHJhZGVfaWQYBiABKAkSLAoIYnV5X3NlbGwYByABKA4y",
+            "Gi50NHByb3RvLnYxLmNvbW1vbi5CdXlTZWxsEjAKCnByaWNlX3R5cGUYCCAB",
+            "KA4yHC50NHByb3RvLnYxLmNvbW1vbi5QcmljZVR5cGUSDgoGdm9sdW1lGAkg",
+            "ASgFEicKBXByaWNlGAogASgLMhgudDRwcm90by52MS5jb21tb24uUHJpY2US",
+            "CwoDcG5sGAsgASgBEg8KB2hhc19wbmwYDCABKAgSKAoEdGltZRgNIAEoCzIa",
+            "Lmdvb2dsZS5wcm90b2J1Zi5UaW1lc3RhbXASLgoGc3RhdHVzGA4gASgOMh4u",
+            "dDRwcm90by52MS5jb21tb24uT3JkZXJTdGF0dXMSLgoGY2hhbmdlGA8gASgO",
+            "Mh4udDRwcm90by52MS5jb21tb24uT3JkZXJDaGFuZ2USGQoRdG90YWxfZmls",
+            "bF92b2x1bWUYECABKAUiwgEKEE9yZGVyVXBkYXRlTXVsdGkSNQoHdXBkYXRl",
+            "cxgBIAMoCzIkLnQ0cHJvdG8udjEub3JkZXJyb3V0aW5nLk9yZGVyVXBkYXRl",
+            "EjkKBnRyYWRlcxgCIAMoCzIpLnQ0cHJvdG8udjEub3JkZXJyb3V0aW5nLk9y",
+            "ZGVyVXBkYXRlVHJhZGUSPAoIc3RhdHVzZXMYAyADKAsyKi50NHByb3RvLnYx",
+            "Lm9yZGVycm91dGluZy5PcmRlclVwZGF0ZVN0YXR1cyIRCg9PcmRlckFjdGl2",
+            "YXRpb24iEwoRT3JkZXJVcGRhdGVGYWlsZWQihgMKEU9yZGVyVXBkYXRlU3Rh",
+            "dHVzEhIKCmFjY291bnRfaWQYASABKAkSEwoLZXhjaGFuZ2VfaWQYAiABKAkS",
+            "EwoLY29udHJhY3RfaWQYAyABKAkSEQoJbWFya2V0X2lkGAQgASgJEhEKCXVu",
+            "aXF1ZV9pZBgFIAEoCRIuCgZzdGF0dXMYBiABKA4yHi50NHByb3RvLnYxLmNv",
+            "bW1vbi5PcmRlclN0YXR1cxIuCgZjaGFuZ2UYByABKA4yHi50NHByb3RvLnYx",
+            "LmNvbW1vbi5PcmRlckNoYW5nZRIWCg5jdXJyZW50X3ZvbHVtZRgIIAEoBRI1",
+            "ChNjdXJyZW50X2xpbWl0X3ByaWNlGAkgASgLMhgudDRwcm90by52MS5jb21t",
+            "b24uUHJpY2USNAoSY3VycmVudF9zdG9wX3ByaWNlGAogASgLMhgudDRwcm90",
+            "by52MS5jb21tb24uUHJpY2USKAoEdGltZRgLIAEoCzIaLmdvb2dsZS5wcm90",
+            "b2J1Zi5UaW1lc3RhbXBCGqoCF1Q0UHJvdG8uVjEuT3JkZXJyb3V0aW5nYgZw",
             "cm90bzM="));
       descriptor = pbr::FileDescriptor.FromGeneratedCode(descriptorData,
           new pbr::FileDescriptor[] { global::Google.Protobuf.WellKnownTypes.TimestampReflection.Descriptor, global::T4Proto.V1.Common.CommonReflection.Descriptor, global::T4Proto.V1.Common.PriceReflection.Descriptor, },
@@ -104,11 +104,11 @@ namespace T4Proto.V1.Orderrouting {
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderPull), global::T4Proto.V1.Orderrouting.OrderPull.Parser, new[]{ "UserId", "AccountId", "ExchangeId", "ContractId", "MarketId", "Pulls" }, null, null, null, new pbr::GeneratedClrTypeInfo[] { new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderPull.Types.Pull), global::T4Proto.V1.Orderrouting.OrderPull.Types.Pull.Parser, new[]{ "UniqueId" }, null, null, null, null)}),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.CreateUDS), global::T4Proto.V1.Orderrouting.CreateUDS.Parser, new[]{ "RequestId", "ExchangeId", "ContractId" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdate), global::T4Proto.V1.Orderrouting.OrderUpdate.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "Tag", "ParentUniqueId", "BuySell", "PriceType", "TimeType", "Status", "CurrentVolume", "TotalFillVolume", "CurrentLimitPrice", "CurrentStopPrice", "TrailDistance", "StatusDetail", "Time", "ExecutingGroupId", "OrdersLinked", "Change" }, null, null, null, null),
-            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateStatus), global::T4Proto.V1.Orderrouting.OrderUpdateStatus.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "Status", "Change", "CurrentVolume", "CurrentLimitPrice", "CurrentStopPrice", "Time" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateTrade), global::T4Proto.V1.Orderrouting.OrderUpdateTrade.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "TradeId", "BuySell", "PriceType", "Volume", "Price", "Pnl", "HasPnl", "Time", "Status", "Change", "TotalFillVolume" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateMulti), global::T4Proto.V1.Orderrouting.OrderUpdateMulti.Parser, new[]{ "Updates", "Trades", "Statuses" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderActivation), global::T4Proto.V1.Orderrouting.OrderActivation.Parser, null, null, null, null, null),
-            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateFailed), global::T4Proto.V1.Orderrouting.OrderUpdateFailed.Parser, null, null, null, null, null)
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateFailed), global::T4Proto.V1.Orderrouting.OrderUpdateFailed.Parser, null, null, null, null, null),
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Orderrouting.OrderUpdateStatus), global::T4Proto.V1.Orderrouting.OrderUpdateStatus.Parser, new[]{ "AccountId", "ExchangeId", "ContractId", "MarketId", "UniqueId", "Status", "Change", "CurrentVolume", "CurrentLimitPrice", "CurrentStopPrice", "Time" }, null, null, null, null)
           }));
     }
     #endregion
@@ -3597,601 +3597,6 @@ namespace T4Proto.V1.Orderrouting {
   }
 
   [global::System.Diagnostics.DebuggerDisplayAttribute("{ToString(),nq}")]
-  public sealed partial class OrderUpdateStatus : pb::IMessage<OrderUpdateStatus>
-  #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
-      , pb::IBufferMessage
-  #endif
-  {
-    private static readonly pb::MessageParser<OrderUpdateStatus> _parser = new pb::MessageParser<OrderUpdateStatus>(() => new OrderUpdateStatus());
-    private pb::UnknownFieldSet _unknownFields;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public static pb::MessageParser<OrderUpdateStatus> Parser { get { return _parser; } }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public static pbr::MessageDescriptor Descriptor {
-      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[5]; }
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    pbr::MessageDescriptor pb::IMessage.Descriptor {
-      get { return Descriptor; }
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public OrderUpdateStatus() {
-      OnConstruction();
-    }
-
-    partial void OnConstruction();
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public OrderUpdateStatus(OrderUpdateStatus other) : this() {
-      accountId_ = other.accountId_;
-      exchangeId_ = other.exchangeId_;
-      contractId_ = other.contractId_;
-      marketId_ = other.marketId_;
-      uniqueId_ = other.uniqueId_;
-      status_ = other.status_;
-      change_ = other.change_;
-      currentVolume_ = other.currentVolume_;
-      currentLimitPrice_ = other.currentLimitPrice_ != null ? other.currentLimitPrice_.Clone() : null;
-      currentStopPrice_ = other.currentStopPrice_ != null ? other.currentStopPrice_.Clone() : null;
-      time_ = other.time_ != null ? other.time_.Clone() : null;
-      _unknownFields = pb::UnknownFieldSet.Clone(other._unknownFields);
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public OrderUpdateStatus Clone() {
-      return new OrderUpdateStatus(this);
-    }
-
-    /// <summary>Field number for the "account_id" field.</summary>
-    public const int AccountIdFieldNumber = 1;
-    private string accountId_ = "";
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public string AccountId {
-      get { return accountId_; }
-      set {
-        accountId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
-      }
-    }
-
-    /// <summary>Field number for the "exchange_id" field.</summary>
-    public const int ExchangeIdFieldNumber = 2;
-    private string exchangeId_ = "";
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public string ExchangeId {
-      get { return exchangeId_; }
-      set {
-        exchangeId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
-      }
-    }
-
-    /// <summary>Field number for the "contract_id" field.</summary>
-    public const int ContractIdFieldNumber = 3;
-    private string contractId_ = "";
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public string ContractId {
-      get { return contractId_; }
-      set {
-        contractId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
-      }
-    }
-
-    /// <summary>Field number for the "market_id" field.</summary>
-    public const int MarketIdFieldNumber = 4;
-    private string marketId_ = "";
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public string MarketId {
-      get { return marketId_; }
-      set {
-        marketId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
-      }
-    }
-
-    /// <summary>Field number for the "unique_id" field.</summary>
-    public const int UniqueIdFieldNumber = 5;
-    private string uniqueId_ = "";
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public string UniqueId {
-      get { return uniqueId_; }
-      set {
-        uniqueId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
-      }
-    }
-
-    /// <summary>Field number for the "status" field.</summary>
-    public const int StatusFieldNumber = 6;
-    private global::T4Proto.V1.Common.OrderStatus status_ = global::T4Proto.V1.Common.OrderStatus.None;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.OrderStatus Status {
-      get { return status_; }
-      set {
-        status_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "change" field.</summary>
-    public const int ChangeFieldNumber = 7;
-    private global::T4Proto.V1.Common.OrderChange change_ = global::T4Proto.V1.Common.OrderChange.None;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.OrderChange Change {
-      get { return change_; }
-      set {
-        change_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "current_volume" field.</summary>
-    public const int CurrentVolumeFieldNumber = 8;
-    private int currentVolume_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public int CurrentVolume {
-      get { return currentVolume_; }
-      set {
-        currentVolume_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "current_limit_price" field.</summary>
-    public const int CurrentLimitPriceFieldNumber = 9;
-    private global::T4Proto.V1.Common.Price currentLimitPrice_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.Price CurrentLimitPrice {
-      get { return currentLimitPrice_; }
-      set {
-        currentLimitPrice_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "current_stop_price" field.</summary>
-    public const int CurrentStopPriceFieldNumber = 10;
-    private global::T4Proto.V1.Common.Price currentStopPrice_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::T4Proto.V1.Common.Price CurrentStopPrice {
-      get { return currentStopPrice_; }
-      set {
-        currentStopPrice_ = value;
-      }
-    }
-
-    /// <summary>Field number for the "time" field.</summary>
-    public const int TimeFieldNumber = 11;
-    private global::Google.Protobuf.WellKnownTypes.Timestamp time_;
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public global::Google.Protobuf.WellKnownTypes.Timestamp Time {
-      get { return time_; }
-      set {
-        time_ = value;
-      }
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public override bool Equals(object other) {
-      return Equals(other as OrderUpdateStatus);
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public bool Equals(OrderUpdateStatus other) {
-      if (ReferenceEquals(other, null)) {
-        return false;
-      }
-      if (ReferenceEquals(other, this)) {
-        return true;
-      }
-      if (AccountId != other.AccountId) return false;
-      if (ExchangeId != other.ExchangeId) return false;
-      if (ContractId != other.ContractId) return false;
-      if (MarketId != other.MarketId) return false;
-      if (UniqueId != other.UniqueId) return false;
-      if (Status != other.Status) return false;
-      if (Change != other.Change) return false;
-      if (CurrentVolume != other.CurrentVolume) return false;
-      if (!object.Equals(CurrentLimitPrice, other.CurrentLimitPrice)) return false;
-      if (!object.Equals(CurrentStopPrice, other.CurrentStopPrice)) return false;
-      if (!object.Equals(Time, other.Time)) return false;
-      return Equals(_unknownFields, other._unknownFields);
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public override int GetHashCode() {
-      int hash = 1;
-      if (AccountId.Length != 0) hash ^= AccountId.GetHashCode();
-      if (ExchangeId.Length != 0) hash ^= ExchangeId.GetHashCode();
-      if (ContractId.Length != 0) hash ^= ContractId.GetHashCode();
-      if (MarketId.Length != 0) hash ^= MarketId.GetHashCode();
-      if (UniqueId.Length != 0) hash ^= UniqueId.GetHashCode();
-      if (Status != global::T4Proto.V1.Common.OrderStatus.None) hash ^= Status.GetHashCode();
-      if (Change != global::T4Proto.V1.Common.OrderChange.None) hash ^= Change.GetHashCode();
-      if (CurrentVolume != 0) hash ^= CurrentVolume.GetHashCode();
-      if (currentLimitPrice_ != null) hash ^= CurrentLimitPrice.GetHashCode();
-      if (currentStopPrice_ != null) hash ^= CurrentStopPrice.GetHashCode();
-      if (time_ != null) hash ^= Time.GetHashCode();
-      if (_unknownFields != null) {
-        hash ^= _unknownFields.GetHashCode();
-      }
-      return hash;
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public override string ToString() {
-      return pb::JsonFormatter.ToDiagnosticString(this);
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public void WriteTo(pb::CodedOutputStream output) {
-    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
-      output.WriteRawMessage(this);
-    #else
-      if (AccountId.Length != 0) {
-        output.WriteRawTag(10);
-        output.WriteString(AccountId);
-      }
-      if (ExchangeId.Length != 0) {
-        output.WriteRawTag(18);
-        output.WriteString(ExchangeId);
-      }
-      if (ContractId.Length != 0) {
-        output.WriteRawTag(26);
-        output.WriteString(ContractId);
-      }
-      if (MarketId.Length != 0) {
-        output.WriteRawTag(34);
-        output.WriteString(MarketId);
-      }
-      if (UniqueId.Length != 0) {
-        output.WriteRawTag(42);
-        output.WriteString(UniqueId);
-      }
-      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
-        output.WriteRawTag(48);
-        output.WriteEnum((int) Status);
-      }
-      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
-        output.WriteRawTag(56);
-        output.WriteEnum((int) Change);
-      }
-      if (CurrentVolume != 0) {
-        output.WriteRawTag(64);
-        output.WriteInt32(CurrentVolume);
-      }
-      if (currentLimitPrice_ != null) {
-        output.WriteRawTag(74);
-        output.WriteMessage(CurrentLimitPrice);
-      }
-      if (currentStopPrice_ != null) {
-        output.WriteRawTag(82);
-        output.WriteMessage(CurrentStopPrice);
-      }
-      if (time_ != null) {
-        output.WriteRawTag(90);
-        output.WriteMessage(Time);
-      }
-      if (_unknownFields != null) {
-        _unknownFields.WriteTo(output);
-      }
-    #endif
-    }
-
-    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    void pb::IBufferMessage.InternalWriteTo(ref pb::WriteContext output) {
-      if (AccountId.Length != 0) {
-        output.WriteRawTag(10);
-        output.WriteString(AccountId);
-      }
-      if (ExchangeId.Length != 0) {
-        output.WriteRawTag(18);
-        output.WriteString(ExchangeId);
-      }
-      if (ContractId.Length != 0) {
-        output.WriteRawTag(26);
-        output.WriteString(ContractId);
-      }
-      if (MarketId.Length != 0) {
-        output.WriteRawTag(34);
-        output.WriteString(MarketId);
-      }
-      if (UniqueId.Length != 0) {
-        output.WriteRawTag(42);
-        output.WriteString(UniqueId);
-      }
-      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
-        output.WriteRawTag(48);
-        output.WriteEnum((int) Status);
-      }
-      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
-        output.WriteRawTag(56);
-        output.WriteEnum((int) Change);
-      }
-      if (CurrentVolume != 0) {
-        output.WriteRawTag(64);
-        output.WriteInt32(CurrentVolume);
-      }
-      if (currentLimitPrice_ != null) {
-        output.WriteRawTag(74);
-        output.WriteMessage(CurrentLimitPrice);
-      }
-      if (currentStopPrice_ != null) {
-        output.WriteRawTag(82);
-        output.WriteMessage(CurrentStopPrice);
-      }
-      if (time_ != null) {
-        output.WriteRawTag(90);
-        output.WriteMessage(Time);
-      }
-      if (_unknownFields != null) {
-        _unknownFields.WriteTo(ref output);
-      }
-    }
-    #endif
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public int CalculateSize() {
-      int size = 0;
-      if (AccountId.Length != 0) {
-        size += 1 + pb::CodedOutputStream.ComputeStringSize(AccountId);
-      }
-      if (ExchangeId.Length != 0) {
-        size += 1 + pb::CodedOutputStream.ComputeStringSize(ExchangeId);
-      }
-      if (ContractId.Length != 0) {
-        size += 1 + pb::CodedOutputStream.ComputeStringSize(ContractId);
-      }
-      if (MarketId.Length != 0) {
-        size += 1 + pb::CodedOutputStream.ComputeStringSize(MarketId);
-      }
-      if (UniqueId.Length != 0) {
-        size += 1 + pb::CodedOutputStream.ComputeStringSize(UniqueId);
-      }
-      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
-        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Status);
-      }
-      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
-        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Change);
-      }
-      if (CurrentVolume != 0) {
-        size += 1 + pb::CodedOutputStream.ComputeInt32Size(CurrentVolume);
-      }
-      if (currentLimitPrice_ != null) {
-        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentLimitPrice);
-      }
-      if (currentStopPrice_ != null) {
-        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentStopPrice);
-      }
-      if (time_ != null) {
-        size += 1 + pb::CodedOutputStream.ComputeMessageSize(Time);
-      }
-      if (_unknownFields != null) {
-        size += _unknownFields.CalculateSize();
-      }
-      return size;
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public void MergeFrom(OrderUpdateStatus other) {
-      if (other == null) {
-        return;
-      }
-      if (other.AccountId.Length != 0) {
-        AccountId = other.AccountId;
-      }
-      if (other.ExchangeId.Length != 0) {
-        ExchangeId = other.ExchangeId;
-      }
-      if (other.ContractId.Length != 0) {
-        ContractId = other.ContractId;
-      }
-      if (other.MarketId.Length != 0) {
-        MarketId = other.MarketId;
-      }
-      if (other.UniqueId.Length != 0) {
-        UniqueId = other.UniqueId;
-      }
-      if (other.Status != global::T4Proto.V1.Common.OrderStatus.None) {
-        Status = other.Status;
-      }
-      if (other.Change != global::T4Proto.V1.Common.OrderChange.None) {
-        Change = other.Change;
-      }
-      if (other.CurrentVolume != 0) {
-        CurrentVolume = other.CurrentVolume;
-      }
-      if (other.currentLimitPrice_ != null) {
-        if (currentLimitPrice_ == null) {
-          CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
-        }
-        CurrentLimitPrice.MergeFrom(other.CurrentLimitPrice);
-      }
-      if (other.currentStopPrice_ != null) {
-        if (currentStopPrice_ == null) {
-          CurrentStopPrice = new global::T4Proto.V1.Common.Price();
-        }
-        CurrentStopPrice.MergeFrom(other.CurrentStopPrice);
-      }
-      if (other.time_ != null) {
-        if (time_ == null) {
-          Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
-        }
-        Time.MergeFrom(other.Time);
-      }
-      _unknownFields = pb::UnknownFieldSet.MergeFrom(_unknownFields, other._unknownFields);
-    }
-
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    public void MergeFrom(pb::CodedInputStream input) {
-    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
-      input.ReadRawMessage(this);
-    #else
-      uint tag;
-      while ((tag = input.ReadTag()) != 0) {
-      if ((tag & 7) == 4) {
-        // Abort on any end group tag.
-        return;
-      }
-      switch(tag) {
-          default:
-            _unknownFields = pb::UnknownFieldSet.MergeFieldFrom(_unknownFields, input);
-            break;
-          case 10: {
-            AccountId = input.ReadString();
-            break;
-          }
-          case 18: {
-            ExchangeId = input.ReadString();
-            break;
-          }
-          case 26: {
-            ContractId = input.ReadString();
-            break;
-          }
-          case 34: {
-            MarketId = input.ReadString();
-            break;
-          }
-          case 42: {
-            UniqueId = input.ReadString();
-            break;
-          }
-          case 48: {
-            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
-            break;
-          }
-          case 56: {
-            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
-            break;
-          }
-          case 64: {
-            CurrentVolume = input.ReadInt32();
-            break;
-          }
-          case 74: {
-            if (currentLimitPrice_ == null) {
-              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(CurrentLimitPrice);
-            break;
-          }
-          case 82: {
-            if (currentStopPrice_ == null) {
-              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(CurrentStopPrice);
-            break;
-          }
-          case 90: {
-            if (time_ == null) {
-              Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
-            }
-            input.ReadMessage(Time);
-            break;
-          }
-        }
-      }
-    #endif
-    }
-
-    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
-    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
-    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
-    void pb::IBufferMessage.InternalMergeFrom(ref pb::ParseContext input) {
-      uint tag;
-      while ((tag = input.ReadTag()) != 0) {
-      if ((tag & 7) == 4) {
-        // Abort on any end group tag.
-        return;
-      }
-      switch(tag) {
-          default:
-            _unknownFields = pb::UnknownFieldSet.MergeFieldFrom(_unknownFields, ref input);
-            break;
-          case 10: {
-            AccountId = input.ReadString();
-            break;
-          }
-          case 18: {
-            ExchangeId = input.ReadString();
-            break;
-          }
-          case 26: {
-            ContractId = input.ReadString();
-            break;
-          }
-          case 34: {
-            MarketId = input.ReadString();
-            break;
-          }
-          case 42: {
-            UniqueId = input.ReadString();
-            break;
-          }
-          case 48: {
-            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
-            break;
-          }
-          case 56: {
-            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
-            break;
-          }
-          case 64: {
-            CurrentVolume = input.ReadInt32();
-            break;
-          }
-          case 74: {
-            if (currentLimitPrice_ == null) {
-              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(CurrentLimitPrice);
-            break;
-          }
-          case 82: {
-            if (currentStopPrice_ == null) {
-              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
-            }
-            input.ReadMessage(CurrentStopPrice);
-            break;
-          }
-          case 90: {
-            if (time_ == null) {
-              Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
-            }
-            input.ReadMessage(Time);
-            break;
-          }
-        }
-      }
-    }
-    #endif
-
-  }
-
-  [global::System.Diagnostics.DebuggerDisplayAttribute("{ToString(),nq}")]
   public sealed partial class OrderUpdateTrade : pb::IMessage<OrderUpdateTrade>
   #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
       , pb::IBufferMessage
@@ -4206,7 +3611,7 @@ namespace T4Proto.V1.Orderrouting {
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
     public static pbr::MessageDescriptor Descriptor {
-      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[6]; }
+      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[5]; }
     }
 
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -4980,7 +4385,7 @@ namespace T4Proto.V1.Orderrouting {
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
     [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
     public static pbr::MessageDescriptor Descriptor {
-      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[7]; }
+      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[6]; }
     }
 
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -5205,6 +4610,601 @@ namespace T4Proto.V1.Orderrouting {
   }
 
 
+
+  [global::System.Diagnostics.DebuggerDisplayAttribute("{ToString(),nq}")]
+  public sealed partial class OrderUpdateStatus : pb::IMessage<OrderUpdateStatus>
+  #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+      , pb::IBufferMessage
+  #endif
+  {
+    private static readonly pb::MessageParser<OrderUpdateStatus> _parser = new pb::MessageParser<OrderUpdateStatus>(() => new OrderUpdateStatus());
+    private pb::UnknownFieldSet _unknownFields;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public static pb::MessageParser<OrderUpdateStatus> Parser { get { return _parser; } }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public static pbr::MessageDescriptor Descriptor {
+      get { return global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor.MessageTypes[9]; }
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    pbr::MessageDescriptor pb::IMessage.Descriptor {
+      get { return Descriptor; }
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public OrderUpdateStatus() {
+      OnConstruction();
+    }
+
+    partial void OnConstruction();
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public OrderUpdateStatus(OrderUpdateStatus other) : this() {
+      accountId_ = other.accountId_;
+      exchangeId_ = other.exchangeId_;
+      contractId_ = other.contractId_;
+      marketId_ = other.marketId_;
+      uniqueId_ = other.uniqueId_;
+      status_ = other.status_;
+      change_ = other.change_;
+      currentVolume_ = other.currentVolume_;
+      currentLimitPrice_ = other.currentLimitPrice_ != null ? other.currentLimitPrice_.Clone() : null;
+      currentStopPrice_ = other.currentStopPrice_ != null ? other.currentStopPrice_.Clone() : null;
+      time_ = other.time_ != null ? other.time_.Clone() : null;
+      _unknownFields = pb::UnknownFieldSet.Clone(other._unknownFields);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public OrderUpdateStatus Clone() {
+      return new OrderUpdateStatus(this);
+    }
+
+    /// <summary>Field number for the "account_id" field.</summary>
+    public const int AccountIdFieldNumber = 1;
+    private string accountId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string AccountId {
+      get { return accountId_; }
+      set {
+        accountId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "exchange_id" field.</summary>
+    public const int ExchangeIdFieldNumber = 2;
+    private string exchangeId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string ExchangeId {
+      get { return exchangeId_; }
+      set {
+        exchangeId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "contract_id" field.</summary>
+    public const int ContractIdFieldNumber = 3;
+    private string contractId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string ContractId {
+      get { return contractId_; }
+      set {
+        contractId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "market_id" field.</summary>
+    public const int MarketIdFieldNumber = 4;
+    private string marketId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string MarketId {
+      get { return marketId_; }
+      set {
+        marketId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "unique_id" field.</summary>
+    public const int UniqueIdFieldNumber = 5;
+    private string uniqueId_ = "";
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public string UniqueId {
+      get { return uniqueId_; }
+      set {
+        uniqueId_ = pb::ProtoPreconditions.CheckNotNull(value, "value");
+      }
+    }
+
+    /// <summary>Field number for the "status" field.</summary>
+    public const int StatusFieldNumber = 6;
+    private global::T4Proto.V1.Common.OrderStatus status_ = global::T4Proto.V1.Common.OrderStatus.None;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.OrderStatus Status {
+      get { return status_; }
+      set {
+        status_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "change" field.</summary>
+    public const int ChangeFieldNumber = 7;
+    private global::T4Proto.V1.Common.OrderChange change_ = global::T4Proto.V1.Common.OrderChange.None;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.OrderChange Change {
+      get { return change_; }
+      set {
+        change_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "current_volume" field.</summary>
+    public const int CurrentVolumeFieldNumber = 8;
+    private int currentVolume_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public int CurrentVolume {
+      get { return currentVolume_; }
+      set {
+        currentVolume_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "current_limit_price" field.</summary>
+    public const int CurrentLimitPriceFieldNumber = 9;
+    private global::T4Proto.V1.Common.Price currentLimitPrice_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.Price CurrentLimitPrice {
+      get { return currentLimitPrice_; }
+      set {
+        currentLimitPrice_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "current_stop_price" field.</summary>
+    public const int CurrentStopPriceFieldNumber = 10;
+    private global::T4Proto.V1.Common.Price currentStopPrice_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Common.Price CurrentStopPrice {
+      get { return currentStopPrice_; }
+      set {
+        currentStopPrice_ = value;
+      }
+    }
+
+    /// <summary>Field number for the "time" field.</summary>
+    public const int TimeFieldNumber = 11;
+    private global::Google.Protobuf.WellKnownTypes.Timestamp time_;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::Google.Protobuf.WellKnownTypes.Timestamp Time {
+      get { return time_; }
+      set {
+        time_ = value;
+      }
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public override bool Equals(object other) {
+      return Equals(other as OrderUpdateStatus);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public bool Equals(OrderUpdateStatus other) {
+      if (ReferenceEquals(other, null)) {
+        return false;
+      }
+      if (ReferenceEquals(other, this)) {
+        return true;
+      }
+      if (AccountId != other.AccountId) return false;
+      if (ExchangeId != other.ExchangeId) return false;
+      if (ContractId != other.ContractId) return false;
+      if (MarketId != other.MarketId) return false;
+      if (UniqueId != other.UniqueId) return false;
+      if (Status != other.Status) return false;
+      if (Change != other.Change) return false;
+      if (CurrentVolume != other.CurrentVolume) return false;
+      if (!object.Equals(CurrentLimitPrice, other.CurrentLimitPrice)) return false;
+      if (!object.Equals(CurrentStopPrice, other.CurrentStopPrice)) return false;
+      if (!object.Equals(Time, other.Time)) return false;
+      return Equals(_unknownFields, other._unknownFields);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public override int GetHashCode() {
+      int hash = 1;
+      if (AccountId.Length != 0) hash ^= AccountId.GetHashCode();
+      if (ExchangeId.Length != 0) hash ^= ExchangeId.GetHashCode();
+      if (ContractId.Length != 0) hash ^= ContractId.GetHashCode();
+      if (MarketId.Length != 0) hash ^= MarketId.GetHashCode();
+      if (UniqueId.Length != 0) hash ^= UniqueId.GetHashCode();
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) hash ^= Status.GetHashCode();
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) hash ^= Change.GetHashCode();
+      if (CurrentVolume != 0) hash ^= CurrentVolume.GetHashCode();
+      if (currentLimitPrice_ != null) hash ^= CurrentLimitPrice.GetHashCode();
+      if (currentStopPrice_ != null) hash ^= CurrentStopPrice.GetHashCode();
+      if (time_ != null) hash ^= Time.GetHashCode();
+      if (_unknownFields != null) {
+        hash ^= _unknownFields.GetHashCode();
+      }
+      return hash;
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public override string ToString() {
+      return pb::JsonFormatter.ToDiagnosticString(this);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public void WriteTo(pb::CodedOutputStream output) {
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+      output.WriteRawMessage(this);
+    #else
+      if (AccountId.Length != 0) {
+        output.WriteRawTag(10);
+        output.WriteString(AccountId);
+      }
+      if (ExchangeId.Length != 0) {
+        output.WriteRawTag(18);
+        output.WriteString(ExchangeId);
+      }
+      if (ContractId.Length != 0) {
+        output.WriteRawTag(26);
+        output.WriteString(ContractId);
+      }
+      if (MarketId.Length != 0) {
+        output.WriteRawTag(34);
+        output.WriteString(MarketId);
+      }
+      if (UniqueId.Length != 0) {
+        output.WriteRawTag(42);
+        output.WriteString(UniqueId);
+      }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        output.WriteRawTag(48);
+        output.WriteEnum((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(56);
+        output.WriteEnum((int) Change);
+      }
+      if (CurrentVolume != 0) {
+        output.WriteRawTag(64);
+        output.WriteInt32(CurrentVolume);
+      }
+      if (currentLimitPrice_ != null) {
+        output.WriteRawTag(74);
+        output.WriteMessage(CurrentLimitPrice);
+      }
+      if (currentStopPrice_ != null) {
+        output.WriteRawTag(82);
+        output.WriteMessage(CurrentStopPrice);
+      }
+      if (time_ != null) {
+        output.WriteRawTag(90);
+        output.WriteMessage(Time);
+      }
+      if (_unknownFields != null) {
+        _unknownFields.WriteTo(output);
+      }
+    #endif
+    }
+
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    void pb::IBufferMessage.InternalWriteTo(ref pb::WriteContext output) {
+      if (AccountId.Length != 0) {
+        output.WriteRawTag(10);
+        output.WriteString(AccountId);
+      }
+      if (ExchangeId.Length != 0) {
+        output.WriteRawTag(18);
+        output.WriteString(ExchangeId);
+      }
+      if (ContractId.Length != 0) {
+        output.WriteRawTag(26);
+        output.WriteString(ContractId);
+      }
+      if (MarketId.Length != 0) {
+        output.WriteRawTag(34);
+        output.WriteString(MarketId);
+      }
+      if (UniqueId.Length != 0) {
+        output.WriteRawTag(42);
+        output.WriteString(UniqueId);
+      }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        output.WriteRawTag(48);
+        output.WriteEnum((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        output.WriteRawTag(56);
+        output.WriteEnum((int) Change);
+      }
+      if (CurrentVolume != 0) {
+        output.WriteRawTag(64);
+        output.WriteInt32(CurrentVolume);
+      }
+      if (currentLimitPrice_ != null) {
+        output.WriteRawTag(74);
+        output.WriteMessage(CurrentLimitPrice);
+      }
+      if (currentStopPrice_ != null) {
+        output.WriteRawTag(82);
+        output.WriteMessage(CurrentStopPrice);
+      }
+      if (time_ != null) {
+        output.WriteRawTag(90);
+        output.WriteMessage(Time);
+      }
+      if (_unknownFields != null) {
+        _unknownFields.WriteTo(ref output);
+      }
+    }
+    #endif
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public int CalculateSize() {
+      int size = 0;
+      if (AccountId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(AccountId);
+      }
+      if (ExchangeId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(ExchangeId);
+      }
+      if (ContractId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(ContractId);
+      }
+      if (MarketId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(MarketId);
+      }
+      if (UniqueId.Length != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeStringSize(UniqueId);
+      }
+      if (Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Status);
+      }
+      if (Change != global::T4Proto.V1.Common.OrderChange.None) {
+        size += 1 + pb::CodedOutputStream.ComputeEnumSize((int) Change);
+      }
+      if (CurrentVolume != 0) {
+        size += 1 + pb::CodedOutputStream.ComputeInt32Size(CurrentVolume);
+      }
+      if (currentLimitPrice_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentLimitPrice);
+      }
+      if (currentStopPrice_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(CurrentStopPrice);
+      }
+      if (time_ != null) {
+        size += 1 + pb::CodedOutputStream.ComputeMessageSize(Time);
+      }
+      if (_unknownFields != null) {
+        size += _unknownFields.CalculateSize();
+      }
+      return size;
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public void MergeFrom(OrderUpdateStatus other) {
+      if (other == null) {
+        return;
+      }
+      if (other.AccountId.Length != 0) {
+        AccountId = other.AccountId;
+      }
+      if (other.ExchangeId.Length != 0) {
+        ExchangeId = other.ExchangeId;
+      }
+      if (other.ContractId.Length != 0) {
+        ContractId = other.ContractId;
+      }
+      if (other.MarketId.Length != 0) {
+        MarketId = other.MarketId;
+      }
+      if (other.UniqueId.Length != 0) {
+        UniqueId = other.UniqueId;
+      }
+      if (other.Status != global::T4Proto.V1.Common.OrderStatus.None) {
+        Status = other.Status;
+      }
+      if (other.Change != global::T4Proto.V1.Common.OrderChange.None) {
+        Change = other.Change;
+      }
+      if (other.CurrentVolume != 0) {
+        CurrentVolume = other.CurrentVolume;
+      }
+      if (other.currentLimitPrice_ != null) {
+        if (currentLimitPrice_ == null) {
+          CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
+        }
+        CurrentLimitPrice.MergeFrom(other.CurrentLimitPrice);
+      }
+      if (other.currentStopPrice_ != null) {
+        if (currentStopPrice_ == null) {
+          CurrentStopPrice = new global::T4Proto.V1.Common.Price();
+        }
+        CurrentStopPrice.MergeFrom(other.CurrentStopPrice);
+      }
+      if (other.time_ != null) {
+        if (time_ == null) {
+          Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
+        }
+        Time.MergeFrom(other.Time);
+      }
+      _unknownFields = pb::UnknownFieldSet.MergeFrom(_unknownFields, other._unknownFields);
+    }
+
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public void MergeFrom(pb::CodedInputStream input) {
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+      input.ReadRawMessage(this);
+    #else
+      uint tag;
+      while ((tag = input.ReadTag()) != 0) {
+      if ((tag & 7) == 4) {
+        // Abort on any end group tag.
+        return;
+      }
+      switch(tag) {
+          default:
+            _unknownFields = pb::UnknownFieldSet.MergeFieldFrom(_unknownFields, input);
+            break;
+          case 10: {
+            AccountId = input.ReadString();
+            break;
+          }
+          case 18: {
+            ExchangeId = input.ReadString();
+            break;
+          }
+          case 26: {
+            ContractId = input.ReadString();
+            break;
+          }
+          case 34: {
+            MarketId = input.ReadString();
+            break;
+          }
+          case 42: {
+            UniqueId = input.ReadString();
+            break;
+          }
+          case 48: {
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
+            break;
+          }
+          case 56: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
+            break;
+          }
+          case 64: {
+            CurrentVolume = input.ReadInt32();
+            break;
+          }
+          case 74: {
+            if (currentLimitPrice_ == null) {
+              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentLimitPrice);
+            break;
+          }
+          case 82: {
+            if (currentStopPrice_ == null) {
+              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentStopPrice);
+            break;
+          }
+          case 90: {
+            if (time_ == null) {
+              Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
+            }
+            input.ReadMessage(Time);
+            break;
+          }
+        }
+      }
+    #endif
+    }
+
+    #if !GOOGLE_PROTOBUF_REFSTRUCT_COMPATIBILITY_MODE
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    void pb::IBufferMessage.InternalMergeFrom(ref pb::ParseContext input) {
+      uint tag;
+      while ((tag = input.ReadTag()) != 0) {
+      if ((tag & 7) == 4) {
+        // Abort on any end group tag.
+        return;
+      }
+      switch(tag) {
+          default:
+            _unknownFields = pb::UnknownFieldSet.MergeFieldFrom(_unknownFields, ref input);
+            break;
+          case 10: {
+            AccountId = input.ReadString();
+            break;
+          }
+          case 18: {
+            ExchangeId = input.ReadString();
+            break;
+          }
+          case 26: {
+            ContractId = input.ReadString();
+            break;
+          }
+          case 34: {
+            MarketId = input.ReadString();
+            break;
+          }
+          case 42: {
+            UniqueId = input.ReadString();
+            break;
+          }
+          case 48: {
+            Status = (global::T4Proto.V1.Common.OrderStatus) input.ReadEnum();
+            break;
+          }
+          case 56: {
+            Change = (global::T4Proto.V1.Common.OrderChange) input.ReadEnum();
+            break;
+          }
+          case 64: {
+            CurrentVolume = input.ReadInt32();
+            break;
+          }
+          case 74: {
+            if (currentLimitPrice_ == null) {
+              CurrentLimitPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentLimitPrice);
+            break;
+          }
+          case 82: {
+            if (currentStopPrice_ == null) {
+              CurrentStopPrice = new global::T4Proto.V1.Common.Price();
+            }
+            input.ReadMessage(CurrentStopPrice);
+            break;
+          }
+          case 90: {
+            if (time_ == null) {
+              Time = new global::Google.Protobuf.WellKnownTypes.Timestamp();
+            }
+            input.ReadMessage(Time);
+            break;
+          }
+        }
+      }
+    }
+    #endif
+
+  }
 
   #endregion
 

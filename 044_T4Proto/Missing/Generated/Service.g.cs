@@ -43,7 +43,7 @@ namespace T4Proto.V1.Service {
             "clJldmlzZUgAEjkKCm9yZGVyX3B1bGwYrgIgASgLMiIudDRwcm90by52MS5v",
             "cmRlcnJvdXRpbmcuT3JkZXJQdWxsSAASOQoKY3JlYXRlX3VkcxjUAiABKAsy",
             "Ii50NHByb3RvLnYxLm9yZGVycm91dGluZy5DcmVhdGVVRFNIAEIJCgdwYXls",
-            "b2FkIooGCg1TZXJ2ZXJNZXNzYWdlEjIKCWhlYXJ0YmVhdBgBIAEoCzIdLnQ0",
+            "b2FkItkGCg1TZXJ2ZXJNZXNzYWdlEjIKCWhlYXJ0YmVhdBgBIAEoCzIdLnQ0",
             "cHJvdG8udjEuc2VydmljZS5IZWFydGJlYXRIABI4Cg5sb2dpbl9yZXNwb25z",
             "ZRgCIAEoCzIeLnQ0cHJvdG8udjEuYXV0aC5Mb2dpblJlc3BvbnNlSAASRAoU",
             "YXV0aGVudGljYXRpb25fdG9rZW4YAyABKAsyJC50NHByb3RvLnYxLmF1dGgu",
@@ -58,16 +58,17 @@ namespace T4Proto.V1.Service {
             "cm90by52MS5hY2NvdW50LkFjY291bnRVcGRhdGVIABJAChBhY2NvdW50X3Bv",
             "c2l0aW9uGMoBIAEoCzIjLnQ0cHJvdG8udjEuYWNjb3VudC5BY2NvdW50UG9z",
             "aXRpb25IABI8Cg5hY2NvdW50X3Byb2ZpdBjLASABKAsyIS50NHByb3RvLnYx",
-            "LmFjY291bnQuQWNjb3VudFByb2ZpdEgAEkgKEm9yZGVyX3VwZGF0ZV9tdWx0",
-            "aRisAiABKAsyKS50NHByb3RvLnYxLm9yZGVycm91dGluZy5PcmRlclVwZGF0",
-            "ZU11bHRpSABCCQoHcGF5bG9hZEIVqgISVDRQcm90by5WMS5TZXJ2aWNlYgZw",
-            "cm90bzM="));
+            "LmFjY291bnQuQWNjb3VudFByb2ZpdEgAEk0KF2FjY291bnRfcG9zaXRpb25f",
+            "cHJvZml0GMwBIAEoCzIpLnQ0cHJvdG8udjEuYWNjb3VudC5BY2NvdW50UG9z",
+            "aXRpb25Qcm9maXRIABJIChJvcmRlcl91cGRhdGVfbXVsdGkYrAIgASgLMiku",
+            "dDRwcm90by52MS5vcmRlcnJvdXRpbmcuT3JkZXJVcGRhdGVNdWx0aUgAQgkK",
+            "B3BheWxvYWRCFaoCElQ0UHJvdG8uVjEuU2VydmljZWIGcHJvdG8z"));
       descriptor = pbr::FileDescriptor.FromGeneratedCode(descriptorData,
           new pbr::FileDescriptor[] { global::T4Proto.V1.Auth.AuthReflection.Descriptor, global::T4Proto.V1.Account.AccountReflection.Descriptor, global::T4Proto.V1.Market.MarketReflection.Descriptor, global::T4Proto.V1.Orderrouting.OrderroutingReflection.Descriptor, },
           new pbr::GeneratedClrTypeInfo(null, null, new pbr::GeneratedClrTypeInfo[] {
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Service.Heartbeat), global::T4Proto.V1.Service.Heartbeat.Parser, new[]{ "Timestamp" }, null, null, null, null),
             new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Service.ClientMessage), global::T4Proto.V1.Service.ClientMessage.Parser, new[]{ "Heartbeat", "LoginRequest", "AuthenticationTokenRequest", "MarketDepthSubscribe", "MarketByOrderSubscribe", "AccountSubscribe", "OrderSubmit", "OrderRevise", "OrderPull", "CreateUds" }, new[]{ "Payload" }, null, null, null),
-            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Service.ServerMessage), global::T4Proto.V1.Service.ServerMessage.Parser, new[]{ "Heartbeat", "LoginResponse", "AuthenticationToken", "MarketDepth", "MarketDepthTrade", "MarketDetails", "MarketHighLow", "AccountDetails", "AccountUpdate", "AccountPosition", "AccountProfit", "OrderUpdateMulti" }, new[]{ "Payload" }, null, null, null)
+            new pbr::GeneratedClrTypeInfo(typeof(global::T4Proto.V1.Service.ServerMessage), global::T4Proto.V1.Service.ServerMessage.Parser, new[]{ "Heartbeat", "LoginResponse", "AuthenticationToken", "MarketDepth", "MarketDepthTrade", "MarketDetails", "MarketHighLow", "AccountDetails", "AccountUpdate", "AccountPosition", "AccountProfit", "AccountPositionProfit", "OrderUpdateMulti" }, new[]{ "Payload" }, null, null, null)
           }));
     }
     #endregion
@@ -342,6 +343,9 @@ namespace T4Proto.V1.Service {
         case PayloadOneofCase.AccountProfit:
           AccountProfit = other.AccountProfit.Clone();
           break;
+        case PayloadOneofCase.AccountPositionProfit:
+          AccountPositionProfit = other.AccountPositionProfit.Clone();
+          break;
         case PayloadOneofCase.OrderUpdateMulti:
           OrderUpdateMulti = other.OrderUpdateMulti.Clone();
           break;
@@ -488,6 +492,18 @@ namespace T4Proto.V1.Service {
       }
     }
 
+    /// <summary>Field number for the "account_position_profit" field.</summary>
+    public const int AccountPositionProfitFieldNumber = 204;
+    [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
+    [global::System.CodeDom.Compiler.GeneratedCode("protoc", null)]
+    public global::T4Proto.V1.Account.AccountPositionProfit AccountPositionProfit {
+      get { return payloadCase_ == PayloadOneofCase.AccountPositionProfit ? (global::T4Proto.V1.Account.AccountPositionProfit) payload_ : null; }
+      set {
+        payload_ = value;
+        payloadCase_ = value == null ? PayloadOneofCase.None : PayloadOneofCase.AccountPositionProfit;
+      }
+    }
+
     /// <summary>Field number for the "order_update_multi" field.</summary>
     public const int OrderUpdateMultiFieldNumber = 300;
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute]
@@ -515,6 +531,7 @@ namespace T4Proto.V1.Service {
       AccountUpdate = 201,
       AccountPosition = 202,
       AccountProfit = 203,
+      AccountPositionProfit = 204,
       OrderUpdateMulti = 300,
     }
     private PayloadOneofCase payloadCase_ = PayloadOneofCase.None;
@@ -557,6 +574,7 @@ namespace T4Proto.V1.Service {
       if (!object.Equals(AccountUpdate, other.AccountUpdate)) return false;
       if (!object.Equals(AccountPosition, other.AccountPosition)) return false;
       if (!object.Equals(AccountProfit, other.AccountProfit)) return false;
+      if (!object.Equals(AccountPositionProfit, other.AccountPositionProfit)) return false;
       if (!object.Equals(OrderUpdateMulti, other.OrderUpdateMulti)) return false;
       if (PayloadCase != other.PayloadCase) return false;
       return Equals(_unknownFields, other._unknownFields);
@@ -577,6 +595,7 @@ namespace T4Proto.V1.Service {
       if (payloadCase_ == PayloadOneofCase.AccountUpdate) hash ^= AccountUpdate.GetHashCode();
       if (payloadCase_ == PayloadOneofCase.AccountPosition) hash ^= AccountPosition.GetHashCode();
       if (payloadCase_ == PayloadOneofCase.AccountProfit) hash ^= AccountProfit.GetHashCode();
+      if (payloadCase_ == PayloadOneofCase.AccountPositionProfit) hash ^= AccountPositionProfit.GetHashCode();
       if (payloadCase_ == PayloadOneofCase.OrderUpdateMulti) hash ^= OrderUpdateMulti.GetHashCode();
       hash ^= (int) payloadCase_;
       if (_unknownFields != null) {
@@ -641,6 +660,10 @@ namespace T4Proto.V1.Service {
         output.WriteRawTag(218, 12);
         output.WriteMessage(AccountProfit);
       }
+      if (payloadCase_ == PayloadOneofCase.AccountPositionProfit) {
+        output.WriteRawTag(226, 12);
+        output.WriteMessage(AccountPositionProfit);
+      }
       if (payloadCase_ == PayloadOneofCase.OrderUpdateMulti) {
         output.WriteRawTag(226, 18);
         output.WriteMessage(OrderUpdateMulti);
@@ -699,6 +722,10 @@ namespace T4Proto.V1.Service {
         output.WriteRawTag(218, 12);
         output.WriteMessage(AccountProfit);
       }
+      if (payloadCase_ == PayloadOneofCase.AccountPositionProfit) {
+        output.WriteRawTag(226, 12);
+        output.WriteMessage(AccountPositionProfit);
+      }
       if (payloadCase_ == PayloadOneofCase.OrderUpdateMulti) {
         output.WriteRawTag(226, 18);
         output.WriteMessage(OrderUpdateMulti);
@@ -745,6 +772,9 @@ namespace T4Proto.V1.Service {
       }
       if (payloadCase_ == PayloadOneofCase.AccountProfit) {
         size += 2 + pb::CodedOutputStream.ComputeMessageSize(AccountProfit);
+      }
+      if (payloadCase_ == PayloadOneofCase.AccountPositionProfit) {
+        size += 2 + pb::CodedOutputStream.ComputeMessageSize(AccountPositionProfit);
       }
       if (payloadCase_ == PayloadOneofCase.OrderUpdateMulti) {
         size += 2 + pb::CodedOutputStream.ComputeMessageSize(OrderUpdateMulti);
@@ -827,6 +857,12 @@ namespace T4Proto.V1.Service {
             AccountProfit = new global::T4Proto.V1.Account.AccountProfit();
           }
           AccountProfit.MergeFrom(other.AccountProfit);
+          break;
+        case PayloadOneofCase.AccountPositionProfit:
+          if (AccountPositionProfit == null) {
+            AccountPositionProfit = new global::T4Proto.V1.Account.AccountPositionProfit();
+          }
+          AccountPositionProfit.MergeFrom(other.AccountPositionProfit);
           break;
         case PayloadOneofCase.OrderUpdateMulti:
           if (OrderUpdateMulti == null) {
@@ -954,6 +990,15 @@ namespace T4Proto.V1.Service {
             AccountProfit = subBuilder;
             break;
           }
+          case 1634: {
+            global::T4Proto.V1.Account.AccountPositionProfit subBuilder = new global::T4Proto.V1.Account.AccountPositionProfit();
+            if (payloadCase_ == PayloadOneofCase.AccountPositionProfit) {
+              subBuilder.MergeFrom(AccountPositionProfit);
+            }
+            input.ReadMessage(subBuilder);
+            AccountPositionProfit = subBuilder;
+            break;
+          }
           case 2402: {
             global::T4Proto.V1.Orderrouting.OrderUpdateMulti subBuilder = new global::T4Proto.V1.Orderrouting.OrderUpdateMulti();
             if (payloadCase_ == PayloadOneofCase.OrderUpdateMulti) {
@@ -1079,6 +1124,15 @@ namespace T4Proto.V1.Service {
             }
             input.ReadMessage(subBuilder);
             AccountProfit = subBuilder;
+            break;
+          }
+          case 1634: {
+            global::T4Proto.V1.Account.AccountPositionProfit subBuilder = new global::T4Proto.V1.Account.AccountPositionProfit();
+            if (payloadCase_ == PayloadOneofCase.AccountPositionProfit) {
+              subBuilder.MergeFrom(AccountPositionProfit);
+            }
+            input.ReadMessage(subBuilder);
+            AccountPositionProfit = subBuilder;
             break;
           }
           case 2402: {
