@@ -35,9 +35,22 @@ public sealed class BrokerFixture : IDisposable
 
     internal ValvatixClient Connect(out string error)
     {
-        var client = new ValvatixClient(Firm, User, Password, ValvatixEnvironment.Demo());
-        return client.TestConnection(CancellationToken.None, out error) ? client : null;
+        // WebSocket4Net now and then never opens a loopback socket (the client then waits its 60 s): a connection not
+        // made in 15 s is made again.
+        error = null;
+        for (var attempt = 0; attempt < 3; attempt++)
+        {
+            var client = new ValvatixClient(Firm, User, Password, ValvatixEnvironment.Demo());
+            using var timeout = new CancellationTokenSource(TimeSpan.FromSeconds(15));
+            if (client.TestConnection(timeout.Token, out error))
+                return client;
+            client.Close();
+        }
+        return null;
     }
+
+    /// <summary>Sets the March contract's book as it was at the start (tests that read or trade against it begin so).</summary>
+    public void ResetBook() => Server.PublishDepth(Es, new[] { (5000.00m, 3), (4999.75m, 5) }, new[] { (5000.25m, 2), (5000.50m, 4) });
 
     internal static void WaitFor(Func<bool> condition, string what)
         => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
