@@ -50,4 +50,6 @@ public enum NettingType
     NetAndHedge = MultiPosition,
     // names 035's Welteno vendor uses: one netted position
     Combined = Netting,
+    /// <summary>Positions netted by the broker (the ladder's position tools attach no SL/TP then).</summary>
+    Broker = 150,
 }

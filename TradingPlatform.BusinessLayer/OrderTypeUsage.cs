@@ -24,4 +24,5 @@ public enum OrderTypeUsage
     // the chart trading tools' names (h/charta)
     Brackets = Position,
     Create = Order, // the copy-trading panel's name (lct)
+    Manual = Order, // the ladder's SL tool (src/_, ladder20): an order type the user places by hand
 }

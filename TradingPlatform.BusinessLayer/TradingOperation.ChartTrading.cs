@@ -21,6 +21,16 @@ public partial class TradingOperation
 
     /// <summary>Making an order's (or position's) stop-loss trail.</summary>
     public static TradingOperation OrderStopLossTrail { get; } = new(nameof(OrderStopLossTrail));
+
+    /// <summary>Closing a position.</summary>
+    public static TradingOperation ClosePosition { get; } = new(nameof(ClosePosition));
+
+    // the ladder's order and position tools' names (src/_, ladder20): modifying, moving (dragging), cancelling an order,
+    // closing a position
+    public static TradingOperation ModifyOrder => OrderModify;
+    public static TradingOperation After_MoveOrder => OrderModify;
+    public static TradingOperation After_CancelOrder => CancelOrder;
+    public static TradingOperation After_ClosePosition => ClosePosition;
 }
 
 public partial class TradingOperationParameters

@@ -19,6 +19,7 @@ public class DomControlTestVendor : Vendor
     public const string ACCOUNT_ID = "DOM-ACCOUNT";
     public readonly List<PlaceOrderRequestParameters> Placed = new();
     public readonly List<string> Cancelled = new();
+    public readonly List<ModifyOrderRequestParameters> Modified = new();
     private int lastId;
 
     public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
@@ -51,9 +52,17 @@ public class DomControlTestVendor : Vendor
         this.PushMessage(new MessageOpenOrder(parameters.SymbolId)
         {
             OrderId = id, AccountId = parameters.AccountId, OrderTypeId = parameters.OrderTypeId, Side = parameters.Side, TotalQuantity = parameters.Quantity,
-            Price = parameters.Price, TriggerPrice = parameters.TriggerPrice, TimeInForce = TimeInForce.GTC, Status = OrderStatus.Opened, LastUpdateTime = DateTime.UtcNow
+            Price = parameters.Price, TriggerPrice = parameters.TriggerPrice, TimeInForce = TimeInForce.GTC, Status = OrderStatus.Opened, LastUpdateTime = DateTime.UtcNow,
+            TakeProfit = parameters.TakeProfit, TakeProfitItems = parameters.TakeProfitItems.ToList()
         });
         return TradingOperationResult.CreateSuccess(parameters.RequestId, id);
+    }
+
+    public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
+    {
+        lock (this.Modified)
+            this.Modified.Add(parameters);
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
     }
 
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
@@ -163,9 +172,55 @@ public class DomControlTests
         var buy = (ScalperColumnRendererBase)buyColumn;
         var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
         Click(control, NativeMouseButtons.Right, new Point(buy.Rectangle.X + 3, model.PriceToPixel(buy.Rectangle.Top, 99) + 3));
-        Assert.Contains(order.Id, vendor.Cancelled);
+        Assert.True(SpinWait.SpinUntil(() => vendor.Cancelled.Contains(order.Id), 60000));
         Assert.True(SpinWait.SpinUntil(() => !buyColumn.GetTradeObjectsPrices().Contains(99), 60000));
     }
+
+    // A working buy limit with an absolute take-profit, placed through the core, stands in the DOM's buy column as the
+    // repository's order tool at its price and its TP tool at the TP's price; dragging the order one row down modifies it
+    // through the core: the new price, and the TP moved by as many ticks.
+    [Fact]
+    public void Dom_control_shows_an_order_and_its_take_profit_and_a_drag_of_the_order_modifies_it_through_the_core()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMD" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, null);
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 99, Quantity = 2, TimeInForce = TimeInForce.GTC, TakeProfit = SlTpHolder.CreateTP(101, PriceMeasurement.Absolute) });
+
+        var buy = Field<ScalperColumnRendererBase>(control, "bestBidRenderer");
+        var byPrice = Field<System.Collections.IDictionary>(buy, "_visibleObjectsByPrice");
+        Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(99d) && byPrice.Contains(101d), 60000));
+        Assert.Equal(("냤냀", "ScalperTakeProfitTool"), (byPrice[99d]!.GetType().Name, byPrice[101d]!.GetType().Name));
+
+        var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
+        int x = buy.Rectangle.X + buy.Rectangle.Width / 2;
+        Mouse(control, "OnMouseMove", NativeMouseButtons.None, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 99) + 3));
+        Mouse(control, "OnMouseDown", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 99) + 3));
+        Mouse(control, "OnMouseMove", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 98.5) + 3));
+        Mouse(control, "OnMouseUp", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 98.5) + 3));
+
+        Assert.True(SpinWait.SpinUntil(() => vendor.Modified.Any(m => m.OrderId == order.Id), 60000));
+        var modified = vendor.Modified.Single(m => m.OrderId == order.Id);
+        Assert.Equal((98.5, 100.5), (modified.Price, modified.TakeProfit.Price));
+    }
+
+    private static void Mouse(DOMControl control, string method, NativeMouseButtons button, Point point)
+        => typeof(ScalperControlBase).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance)!
+            .Invoke(control, [new ScalperMouseNativeEventArgs(new NativeMouseEventArgs(button, 1, point.X, point.Y, 0))]);
 
     // The DOM trader panel (046's LadderViewPanel), opened through its PluginInfo on the vendor's symbol, shows the book's
     // sizes in its DOM ladder; with its embedded order entry (as the host gives it), a click on an ask size cell places a
@@ -284,6 +339,7 @@ public class DomControlTests
         var byPrice = Field<System.Collections.IDictionary>(Field<object>(control, "bestBidRenderer"), "_visibleObjectsByPrice");
         Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(99d), 60000));
         var order = byPrice[99d]!;
-        Assert.Equal("BUY-LIMIT 2", order.GetType().GetProperty("Text")!.GetValue(order));
+        var texts = (IEnumerable<object>)order.GetType().GetProperty("ToolInfoText", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(order)!;
+        Assert.Equal("BUY-LIMIT 2", string.Join(" ", texts.Select(t => t.GetType().GetField("Text")?.GetValue(t) ?? t.GetType().GetProperty("Text")!.GetValue(t))));
     }
 }

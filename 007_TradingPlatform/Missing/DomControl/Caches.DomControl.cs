@@ -25,10 +25,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
 {
     public static partial class ScalperStrings
     {
-        // Keys of the order columns' SL/TP entries (order id + suffix [+ level]); each is its own name, as the keys above.
-        public static string Separator() => "_";
-        public static string StopLossKey() => nameof(StopLossKey);
-        public static string TakeProfitKey() => nameof(TakeProfitKey);
+        // Keys of the order columns' SL/TP entries (order id + suffix [+ level]): the ids the SL and TP tools (src/_/__.cs,
+        // 0.ScalperOrderTool.cs) give themselves, from the hidden tables (markers).
+        public static string Separator() => g.qf.넌냷();
+        public static string StopLossKey() => Scalper.OnpaStrings.SLApproxPrice;
+        public static string TakeProfitKey() => g.qf.낭낳();
         public static string StopLossSuffix() => Separator() + StopLossKey();
         public static string TakeProfitSuffix() => Separator() + TakeProfitKey();
         public static string CallerSuffix() => Separator() + nameof(CallerSuffix);

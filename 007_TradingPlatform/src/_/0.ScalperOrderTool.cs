@@ -101,7 +101,7 @@ internal class ScalperTakeProfitTool : 냤냃
 			num2 = ParentOrderPositionBase.Symbol.RoundPriceToTickSize(num2);
 			if (double.IsNaN(num) && !double.IsNaN(CurrentDraggedPrice))
 			{
-				num = (double)너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(CurrentDraggedPrice - num2), true, double.NaN);
+				num = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(CurrentDraggedPrice - num2), true, double.NaN);
 			}
 			if (double.IsNaN(num) && ParentOrder != null && ParentOrder.TakeProfit != null)
 			{
@@ -112,11 +112,11 @@ internal class ScalperTakeProfitTool : 냤냃
 				}
 				// Offset holders already store the distance, so only absolute prices need
 				// converting.
-				num = ((slTpHolder.PriceMeasurement != PriceMeasurement.Offset) ? ((double)너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(slTpHolder.Price - num2), true, double.NaN)) : slTpHolder.Price);
+				num = ((slTpHolder.PriceMeasurement != PriceMeasurement.Offset) ? ((double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(slTpHolder.Price - num2), true, double.NaN)) : slTpHolder.Price);
 			}
 			if (double.IsNaN(num) && ValidPrice != 0.0)
 			{
-				num = (double)너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(ValidPrice - num2), true, double.NaN);
+				num = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(ValidPrice - num2), true, double.NaN);
 			}
 			// Shows 0 rather than NaN when no distance could be derived.
 			if (double.IsNaN(num))
@@ -131,7 +131,7 @@ internal class ScalperTakeProfitTool : 냤냃
 			});
 			list.Add(new TextComponent
 			{
-				Text = ((너.너냮.낒넌냓 != OffsetModeView.Points) ? 낒넎냒.낒냩남.Ticks : 낒넎냒.낒냩남.Points),
+				Text = ((TradingPlatform.PresentationLayer.Renderers.Helpers.Level1ValueFormatter.OffsetMode != OffsetModeView.Points) ? 낒넎냒.낒냩남.Ticks : 낒넎냒.낒냩남.Points),
 				PositionIndex = 2u,
 				ShowPriority = 0u
 			});

@@ -68,7 +68,7 @@ namespace 너
             }
         }
 
-        public 너날(냤.냤냹 owner)
+        public 너날(냤냹 owner)
             : base(owner)
         {
         }

@@ -59,7 +59,7 @@ namespace 냤
                 {
                     new TextComponent
                     {
-                        Text = this.낒넎냒.낒냩남.낿(this.낒낻냝.OrderTypeId),
+                        Text = this.낒넎냒.낒냩남.ResolveFlag(this.낒낻냝.OrderTypeId),
                         PositionIndex = 0u,
                         ShowPriority = 2u
                     }
@@ -81,7 +81,7 @@ namespace 냤
                 // attached; both the label and the quantity share one vertical level.
                 if (this.낒넎냒.PositionInQueueCalculator != null && this.낒낻냝.OrderType.Behavior == OrderTypeBehavior.Limit)
                 {
-                    int verticalLevel = this.낒넎냒.PositionInQueueDisplayingType == 난.난냩.낒냭냿 ? 1 : 0;
+                    int verticalLevel = this.낒넎냒.PositionInQueueDisplayingType == TradingPlatform.PresentationLayer.Renderers.Scalper.Model.PositionInQueueDisplayingType.Indicator ? 1 : 0;
                     result.Add(new TextComponent
                     {
                         Text = this.낒넎냒.낒냩남.Queue ?? g.qf.냐(),
@@ -91,7 +91,7 @@ namespace 냤
                     });
                     result.Add(new TextComponent
                     {
-                        Text = this.낒낻냝.Symbol.FormatQuantity(this.낒넎냒.PositionInQueueCalculator.낿(this), TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)) ?? g.qf.냐(),
+                        Text = this.낒낻냝.Symbol.FormatQuantity(this.낒넎냒.PositionInQueueCalculator.GetVolumeAhead(this.낒낻냝 as TradingPlatform.BusinessLayer.Order), TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)) ?? g.qf.냐(),
                         PositionIndex = 3u,
                         ShowPriority = 3u,
                         VerticalLevel = verticalLevel,
@@ -387,7 +387,7 @@ namespace 냤
             this.PendingModify = true;
             var cancelMessage = this.낒낻냝.OrderType.GetCancelConfirmMessage(new TradingPlatform.BusinessLayer.CancelOrderRequestParameters
             {
-                Order = this.낒낻냝
+                Order = this.낒낻냝 as TradingPlatform.BusinessLayer.Order
             }, new FormatSettings
             {
                 DisplayQuantityInLots = TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)
@@ -462,7 +462,7 @@ namespace 냤
         /// <summary>
         /// NaN when there is no owner or no queue calculator.
         /// </summary>
-        public double 너() => !(this.낒넎냒 is { PositionInQueueCalculator: not null }) ? (double.NaN) : (this.낒넎냒.PositionInQueueCalculator.낿(this));
+        public double 너() => !(this.낒넎냒 is { PositionInQueueCalculator: not null }) ? (double.NaN) : (this.낒넎냒.PositionInQueueCalculator.GetVolumeAhead(this.낒낻냝 as TradingPlatform.BusinessLayer.Order));
 
         private void OnCancelConfirmation(TradingPlatform.PresentationLayer.Plugins.MessageBoxResult result)
         {
@@ -482,7 +482,7 @@ namespace 냤
             var core = TradingPlatform.BusinessLayer.Core.Instance;
             var param = new TradingPlatform.BusinessLayer.CancelOrderRequestParameters
             {
-                Order = this.낒낻냝
+                Order = this.낒낻냝 as TradingPlatform.BusinessLayer.Order
             };
             param.SendingSource = g.qf.냋넄();
             return core.CancelOrder(param);

@@ -36,7 +36,7 @@ namespace 냣
 		protected virtual IEnumerable<TextComponent> ToolInfoText
 			=> Array.Empty<TextComponent>();
 
-		public ScalperToolItem(냤.냤냹 renderer)
+		public ScalperToolItem(냤냹 renderer)
 			: base(renderer)
 		{
 		}
@@ -187,15 +187,15 @@ namespace 냣
 
 			var sideColor = ToolSide switch
 			{
-				TradingPlatform.BusinessLayer.Side.Buy => 낒넎냒.낒냩냄?.낒냶낝 ?? System.Drawing.Color.Empty,
-				TradingPlatform.BusinessLayer.Side.Sell => 낒넎냒.낒냩냋?.낒냶낝 ?? System.Drawing.Color.Empty,
-				_ => 낒넎냒.낒냩낟?.낒냶낝 ?? System.Drawing.Color.Empty
+				TradingPlatform.BusinessLayer.Side.Buy => 낒넎냒.낒냩냄?.Color2 ?? System.Drawing.Color.Empty,
+				TradingPlatform.BusinessLayer.Side.Sell => 낒넎냒.낒냩냋?.Color2 ?? System.Drawing.Color.Empty,
+				_ => 낒넎냒.낒냩낟?.Color2 ?? System.Drawing.Color.Empty
 			};
 			var closeSideColor = ToolSide switch
 			{
-				TradingPlatform.BusinessLayer.Side.Buy => 낒넎냒.낒냩냄?.낒냶낹 ?? System.Drawing.Color.Empty,
-				TradingPlatform.BusinessLayer.Side.Sell => 낒넎냒.낒냩냋?.낒냶낹 ?? System.Drawing.Color.Empty,
-				_ => 낒넎냒.낒냩낟?.낒냶낹 ?? System.Drawing.Color.Empty
+				TradingPlatform.BusinessLayer.Side.Buy => 낒넎냒.낒냩냄?.Color1 ?? System.Drawing.Color.Empty,
+				TradingPlatform.BusinessLayer.Side.Sell => 낒넎냒.낒냩냋?.Color1 ?? System.Drawing.Color.Empty,
+				_ => 낒넎냒.낒냩낟?.Color1 ?? System.Drawing.Color.Empty
 			};
 
 			낒넎낫 = new SolidBrush(sideColor);

@@ -18,7 +18,7 @@ namespace 넎
 		protected abstract 난.난냏 SelectionStopLossMode();
 		protected abstract 난.난냏 SelectionTakeProfitMode();
 
-		public SlTpToolItem(냤.냤냹 renderer)
+		public SlTpToolItem(냤냹 renderer)
 			: base(renderer)
 		{
 		}

@@ -31,7 +31,10 @@ namespace 냣
 
 
 
-        public 냣넆(냤.냤냹 context) : base(context)
+        /// <summary>A cell of both kinds has no one side: it takes the neutral colours.</summary>
+        internal override Side? ToolSide => null;
+
+        public 냣넆(냤냹 context) : base(context)
         {
         }
 

@@ -32,7 +32,7 @@ namespace 넎
 
 		public override int Count
 			=> items.Count;
-		public ToolItemGroup(냤.냤냹 cvRenderer)
+		public ToolItemGroup(냤냹 cvRenderer)
 			: base(cvRenderer)
 		{
 			items = new List<T1>();

@@ -78,7 +78,7 @@ namespace 너
                 {
                     // Shows the smallest queue volume, meaning the order nearest the front of the
                     // queue.
-                    var verticalLevel = 낒넎냒.PositionInQueueDisplayingType == 난냩.낒냭냿 ? 1 : 0;
+                    var verticalLevel = 낒넎냒.PositionInQueueDisplayingType == TradingPlatform.PresentationLayer.Renderers.Scalper.Model.PositionInQueueDisplayingType.Indicator ? 1 : 0;
                     components.Add(new TextComponent
                     {
                         Text = 낒넎냒.낒냩남.Queue ?? g.qf.냐(),
@@ -118,7 +118,7 @@ namespace 너
             }
         }
 
-        public 너냘(냤.냤냹 context) : base(context)
+        public 너냘(냤냹 context) : base(context)
         {
         }
 
@@ -167,7 +167,7 @@ namespace 너
                         var ordersToCancel = 낒넎냒.낿(orders);
                         // Cancellation runs on a background task so the confirmation callback does
                         // not block the UI.
-                        Task.Factory.StartNew(() => Core.Instance.AdvancedTradingOperations.CancelOrders(ordersToCancel.ToArray(), g.qf.냯냄()));
+                        Task.Factory.StartNew(() => Core.Instance.AdvancedTradingOperations.CancelOrders(ordersToCancel.OfType<Order>().ToArray(), g.qf.냯냄()));
                     }
                 }, g.qf.낒냂());
         }

@@ -162,9 +162,9 @@ namespace 난
 			// calling this.
 			Color baseColor = ToolSide switch
 			{
-				Side.Buy => 낒넎냒.낒냩냄?.낒냶낹 ?? Color.Empty, 
-				Side.Sell => 낒넎냒.낒냩냋?.낒냶낹 ?? Color.Empty, 
-				_ => 낒넎냒.낒냩낟?.낒냶낹 ?? Color.Empty, 
+				Side.Buy => 낒넎냒.낒냩냄?.Color1 ?? Color.Empty, 
+				Side.Sell => 낒넎냒.낒냩냋?.Color1 ?? Color.Empty, 
+				_ => 낒넎냒.낒냩낟?.Color1 ?? Color.Empty, 
 			};
 			낒넎냃 = new SolidBrush(baseColor);
 		}

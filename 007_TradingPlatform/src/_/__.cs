@@ -16,7 +16,7 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper;
 using 너;
 
 using static 넌;
-using static 넎;
+using 넎;
 using static 널;
 using static 넓;
 using static 넏;
@@ -131,7 +131,7 @@ internal class 냤냨 : 냤냃
 			// ValidPrice. If all of them are NaN, 0 is shown.
 			if(double.IsNaN(offset) && !double.IsNaN(CurrentDraggedPrice) )
 			{
-				offset = (double )너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(CurrentDraggedPrice - pp), true);
+				offset = (double )global::너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(CurrentDraggedPrice - pp), true);
 			}
 			if (double.IsNaN(offset) && ParentOrder is not null && ParentOrder.StopLoss is not null )
 			{
@@ -148,19 +148,19 @@ internal class 냤냨 : 냤냃
 				}
 				else
 				{
-					offset = (double)너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(pp - s.Price), true);
+					offset = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(pp - s.Price), true);
 				}
 			}
 			if (double.IsNaN(offset) && ValidPrice != 0 )
 			{
-				offset = (double)너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(ValidPrice - pp), true);
+				offset = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(ValidPrice - pp), true);
 			}
 			if( double.IsNaN(offset) )
 			{
 				offset = 0.0;
 			}
 			r.Add(new TextComponent() { Text = offset.ToString(넓.냶()), PositionIndex = 1, ShowPriority = 1 });
-			r.Add(new TextComponent() { Text = 너.너냮.낒넌냓 == OffsetModeView.Points ? 낒넎냒.낒냩남.Points : 낒넎냒.낒냩남.Ticks, PositionIndex = 2, ShowPriority = 0 });
+			r.Add(new TextComponent() { Text = TradingPlatform.PresentationLayer.Renderers.Helpers.Level1ValueFormatter.OffsetMode == OffsetModeView.Points ? 낒넎냒.낒냩남.Points : 낒넎냒.낒냩남.Ticks, PositionIndex = 2, ShowPriority = 0 });
 			return r;
 		}
 	}
@@ -299,7 +299,7 @@ internal class 냤냨 : 냤냃
 					// price or the position's current price. A plain stop moves by changing its
 					// trigger price.
 					double op = ParentOrder?.Price ?? ParentPosition.CurrentPrice;
-					decimal offs = (decimal)너.너냼.낒( 낒낻냝.Symbol, op, (decimal)( CurrentDraggedPrice - op), true);
+					decimal offs = (decimal)global::너.너냼.낒( 낒낻냝.Symbol, op, (decimal)( CurrentDraggedPrice - op), true);
 					p0.TrailOffset = 낒낻냝.Symbol.RoundPriceToTickSize((double)offs);
 				}
 				else
@@ -386,7 +386,7 @@ internal class 냤냨 : 냤냃
 		{
 			return null;
 		}
-		if (!낒날낣.Contains(location))
+		if (!ArrowRect.Contains(location))
 		{
 			return null;
 		}

@@ -171,7 +171,7 @@ namespace 냤
 
 				if (ParentPosition != null)
 				{
-					return ((TradingObject)ParentPosition).Side switch
+					return ParentPosition.Side switch
 					{
 						Side.Buy => Side.Sell, 
 						Side.Sell => Side.Buy, 
@@ -266,24 +266,24 @@ namespace 냤
 		protected override void 낿(Rectangle bounds)
 		{
 			Rectangle rectangle = new Rectangle(bounds.X, bounds.Y, bounds.Width, bounds.Height);
-			낒날냬 = rectangle;
+			bodyBounds = rectangle;
 			int num = rectangle.Width;
 			int left = rectangle.Left + 1;
 			// The toggle box is a square as wide as the row is high, cut from the right end; the
 			// text area keeps the rest, never below zero width.
 			if (AllowTrailingStop || IsTrailingStop)
 			{
-				낒날낣 = new Rectangle(rectangle.Right - bounds.Height, rectangle.Y, bounds.Height, bounds.Height);
-				num -= 낒날낣.Width;
+				ArrowRect = new Rectangle(rectangle.Right - bounds.Height, rectangle.Y, bounds.Height, bounds.Height);
+				num -= ArrowRect.Width;
 			}
-			낒날냯 = new Rectangle(left, rectangle.Y, Math.Max(0, num), rectangle.Height);
+			textBounds = new Rectangle(left, rectangle.Y, Math.Max(0, num), rectangle.Height);
 			((냣.냣냨)this).낒(낒넎냦);
 		}
 
-		protected override void 낿(Graphics graphics)
+		protected override void DrawArrow(Graphics graphics)
 		{
 			// No toggle box was laid out, so there is nothing to draw.
-			if (낒날낣.IsEmpty)
+			if (ArrowRect.IsEmpty)
 			{
 				return;
 			}
@@ -291,7 +291,7 @@ namespace 냤
 			{
 				Brush frBrush;
 				Brush br;
-				if (!낒날납.IsEmpty)
+				if (!hoveredArrowRect.IsEmpty)
 				{
 					frBrush = 낒넎냃;
 					br = 낒넎넊;
@@ -306,17 +306,17 @@ namespace 냤
 					frBrush = 낒냁냗;
 					br = 낒넎낫;
 				}
-				Rectangle rect = new Rectangle(낒날낣.X + 1, 낒날낣.Y + 2, 낒날낣.Width - 2, 낒날낣.Height - 3);
+				Rectangle rect = new Rectangle(ArrowRect.X + 1, ArrowRect.Y + 2, ArrowRect.Width - 2, ArrowRect.Height - 3);
 				graphics.FillRectangle(frBrush, rect);
 				// The glyph is drawn in black first and then in the tint on top, so it stays
 				// readable over the filled box.
-				graphics.DrawString(g.qf.낟낔(), 낒넎넋, Brushes.Black, 낒날낣, 낒냟낮);
-				graphics.DrawString(g.qf.낟낔(), 낒넎넋, br, 낒날낣, 낒냟낮);
+				graphics.DrawString(g.qf.낟낔(), 낒넎넋, Brushes.Black, ArrowRect, centeredFormat);
+				graphics.DrawString(g.qf.낟낔(), 낒넎넋, br, ArrowRect, centeredFormat);
 			}
 			else
 			{
 				Brush brush;
-				if (!낒날납.IsEmpty)
+				if (!hoveredArrowRect.IsEmpty)
 				{
 					brush = 낒넎냃;
 				}
@@ -324,7 +324,7 @@ namespace 냤
 				{
 					brush = (IsHover ? 낒냁냿 : 낒냁냗);
 				}
-				graphics.DrawString(g.qf.낟낔(), 낒넎넋, brush, 낒날낣, 낒냟낮);
+				graphics.DrawString(g.qf.낟낔(), 낒넎넋, brush, ArrowRect, centeredFormat);
 			}
 		}
 
@@ -351,9 +351,9 @@ namespace 냤
 			// theme set gives Color.Empty.
 			Color baseColor = ToolSide switch
 			{
-				Side.Buy => 낒넎냒.낒냩냄?.낒냶내 ?? Color.Empty, 
-				Side.Sell => 낒넎냒.낒냩냋?.낒냶내 ?? Color.Empty, 
-				_ => 낒넎냒.낒냩낟?.낒냶내 ?? Color.Empty, 
+				Side.Buy => 낒넎냒.낒냩냄?.Color3 ?? Color.Empty, 
+				Side.Sell => 낒넎냒.낒냩냋?.Color3 ?? Color.Empty, 
+				_ => 낒넎냒.낒냩낟?.Color3 ?? Color.Empty, 
 			};
 			// Alpha rises 25, 50, 150, 255 for the faint fill, hover fill, idle glyph and hover
 			// glyph.
@@ -361,11 +361,11 @@ namespace 냤
 			낒넎넊 = new SolidBrush(Color.FromArgb(50, baseColor));
 			낒냁냗 = new SolidBrush(Color.FromArgb(150, baseColor));
 			낒냁냿 = new SolidBrush(baseColor);
-			낒날낷 = new Pen(Color.FromArgb(150, baseColor))
+			borderPen = new Pen(Color.FromArgb(150, baseColor))
 			{
 				Alignment = PenAlignment.Inset
 			};
-			낒날냂 = new Pen(baseColor)
+			hoverBorderPen = new Pen(baseColor)
 			{
 				Alignment = PenAlignment.Inset
 			};
@@ -373,13 +373,13 @@ namespace 냤
 			switch (ToolSide)
 			{
 			case Side.Buy:
-				baseColor2 = 낒넎냒.낒냩냄?.낒냶낯 ?? Color.Empty;
+				baseColor2 = 낒넎냒.낒냩냄?.Color4 ?? Color.Empty;
 				break;
 			case Side.Sell:
-				baseColor2 = 낒넎냒.낒냩냋?.낒냶낯 ?? Color.Empty;
+				baseColor2 = 낒넎냒.낒냩냋?.Color4 ?? Color.Empty;
 				break;
 			default:
-				baseColor2 = 낒넎냒.낒냩낟?.낒냶낯 ?? Color.Empty;
+				baseColor2 = 낒넎냒.낒냩낟?.Color4 ?? Color.Empty;
 				break;
 			}
 			낒넎냃 = new SolidBrush(baseColor2);

@@ -19,7 +19,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
     /// </summary>
     /// <remarks>Derived classes must implement <see cref="IsSupportedObject"/> to define which trading objects
     /// are shown by the column.</remarks>
-    internal abstract class TradingObjectsRendererBase : ScalperColumnRenderer, IShowInSpread, ITradingObjectsRenderer
+    internal abstract partial class TradingObjectsRendererBase : ScalperColumnRenderer, IShowInSpread, ITradingObjectsRenderer
     {
         #region Constants
 
@@ -220,7 +220,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             {
                 visibleObject.CurrentDraggedPrice = double.NaN;
 
-                ((IDraggableObject)visibleObject).EndDrag();
+                ((IDraggableObject)visibleObject).낒();
             }
         }
 
@@ -238,10 +238,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             {
                 Remove(oldPrice, curVisibleObject);
                 curVisibleObject.CurrentDraggedPrice = double.NaN;
-                ((IDraggableObject)curVisibleObject).EndDrag();
-                visibleObject.ChildVisibleObjects.Add(curVisibleObject);
-                visibleObject.UniteChildVisibleObjects.Add(curVisibleObject);
-                curVisibleObject.ChildVisibleObjects.Add(visibleObject);
+                ((IDraggableObject)curVisibleObject).낒();
+                visibleObject.낒넎넃.Add(curVisibleObject);
+                visibleObject.낒넎냔.Add(curVisibleObject);
+                curVisibleObject.낒넎넃.Add(visibleObject);
             }
             else
             {
@@ -250,9 +250,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 // can reach each other.
                 VisibleObject newVisibleObject = !isStopLoss ? new TakeProfitVisibleObject(null, order, this, level) : new StopLossVisibleObject(null, order, this, level);
                 Add(price, newVisibleObject);
-                visibleObject.ChildVisibleObjects.Add(newVisibleObject);
-                visibleObject.UniteChildVisibleObjects.Add(newVisibleObject);
-                newVisibleObject.ChildVisibleObjects.Add(visibleObject);
+                visibleObject.낒넎넃.Add(newVisibleObject);
+                visibleObject.낒넎냔.Add(newVisibleObject);
+                newVisibleObject.낒넎넃.Add(visibleObject);
             }
         }
 
@@ -262,8 +262,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 && _pricesById.TryGetValue(curVisibleObject.Id, out var oldPrice))
             {
                 Remove(oldPrice, curVisibleObject);
-                visibleObject.ChildVisibleObjects.Remove(curVisibleObject);
-                visibleObject.UniteChildVisibleObjects.Remove(curVisibleObject);
+                visibleObject.낒넎넃.Remove(curVisibleObject);
+                visibleObject.낒넎냔.Remove(curVisibleObject);
                 return true;
             }
             return false;
@@ -458,7 +458,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
             var paintingVariables = new VisibleObjectPaintingVariables
             {
-                Mode = VisibleObjectPaintingMode.Default
+                낒냶냧 = VisibleObjectPaintingMode.Default
             };
 
             // Visual object on which the mouse is hovering. Drawn here so that it is the last to be drawn
@@ -481,8 +481,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     // on top of its neighbours.
                     if (visibleObject != _hoveredObject)
                     {
-                        visibleObject.Font = font;
-                        visibleObject.Draw(gr, rectangle, paintingVariables);
+                        visibleObject.낒넎냳 = font;
+                        visibleObject.낿(gr, rectangle, paintingVariables);
                     }
                     else
                     {
@@ -492,23 +492,23 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
                 if (_draggedObjectsByPrice.TryGetValue(kp, out visibleObject))
                 {
-                    visibleObject.Font = font;
-                    visibleObject.Draw(gr, rectangle, paintingVariables);
+                    visibleObject.낒넎냳 = font;
+                    visibleObject.낿(gr, rectangle, paintingVariables);
                 }
 
                 // отображаем позицию под курсором всегда, вне зависимости от того над каким объектом находится курсор
                 if (_draggedObject != null && !double.IsNaN(_draggedObject.CurrentDraggedPrice) && _draggedObject.CurrentDraggedPrice == kp)
                 {
-                    _draggedObject.Font = font;
-                    _draggedObject.Draw(gr, rectangle, paintingVariables);
+                    _draggedObject.낒넎냳 = font;
+                    _draggedObject.낿(gr, rectangle, paintingVariables);
                 }
             }
 
             // This object is drawn at the end to ensure it is drawn last.
             if (_hoveredObject != null && !visualObjectRectangle.IsEmpty)
             {
-                _hoveredObject.Font = font;
-                _hoveredObject.Draw(gr, visualObjectRectangle, paintingVariables);
+                _hoveredObject.낒넎냳 = font;
+                _hoveredObject.낿(gr, visualObjectRectangle, paintingVariables);
             }
 
             gr.ResetClip();
@@ -613,7 +613,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 // Проверяем наличие объекта в ConcurrentDictionary
                 if (!_visibleObjectsById.TryGetValue(order.Id, out var visibleObject))
                 {
-                    visibleObject = VisibleObject.From(order, parent, this);
+                    visibleObject = VisibleObject.낿(order, parent, this);
                     if (visibleObject == null) return null;
                 }
                 else
@@ -628,7 +628,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                                 CancelDrag();
                             }
                         }
-                        else if (_draggedObject is VisibleObjectGroup collection && collection.GetObjects().Any(i => i.Id == visibleObject.Id))
+                        else if (GroupItems(_draggedObject) is { } collection && collection.Any(i => i.Id == visibleObject.Id))
                         {
                             CancelDrag();
                         }
@@ -640,7 +640,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                         Remove(price, visibleObject);
                     
                         // Поочередно удаляем из ConcurrentDictionary кэшированный объект
-                        foreach (var child in visibleObject.UniteChildVisibleObjects)
+                        foreach (var child in visibleObject.낒넎냔)
                         {
                             if (_pricesById.TryGetValue(child.Id, out double childPrice))
                             {
@@ -648,7 +648,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                             }
                         }
                     
-                        visibleObject = VisibleObject.From(order, parent, this);
+                        visibleObject = VisibleObject.낿(order, parent, this);
                     }
                 }
 
@@ -695,7 +695,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     // A second object at the same price is merged through VisibleObject.Add, and
                     // the merged result replaces the row. A null result means the merge left
                     // nothing, so the row key is dropped and no null value is stored.
-                    price2 = price2.Add(visibleObject);
+                    price2 = price2.낿(visibleObject);
                     if (price2 != null)
                     {
                         _visibleObjectsByPrice[price] = price2;
@@ -711,7 +711,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 {
                     if (_hoveredObject != null)
                     {
-                        _hoveredObject.SetPosition(Point.Empty);
+                        _hoveredObject.낿(Point.Empty);
                         _hoveredObject.IsHover = false;
                         _hoveredObject = null;
                     }
@@ -741,7 +741,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             Remove(price, visibleObject);
 
             // Удаляем все дочерние объекты.
-            foreach (var child in visibleObject.UniteChildVisibleObjects)
+            foreach (var child in visibleObject.낒넎냔)
             {
                 if (_pricesById.TryGetValue(child.Id, out var priceChild))
                 {
@@ -779,7 +779,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 {
                     // Removing from a row can leave a smaller group, a single object or null. Null
                     // drops the whole row.
-                    var val = curVisibleObject.Remove(visibleObject);
+                    var val = curVisibleObject.낒(visibleObject);
                     if (val != null)
                     {
                         _visibleObjectsByPrice[price] = val;
@@ -799,7 +799,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     {
                         if (_hoveredObject != null)
                         {
-                            _hoveredObject.SetPosition(Point.Empty);
+                            _hoveredObject.낿(Point.Empty);
                             _hoveredObject.IsHover = false;
                             _hoveredObject = null;
                         }
@@ -831,9 +831,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 if (_hoveredObject != null && double.IsNaN(_mouseDownPrice))
                 {
                     Rectangle rectangle = new Rectangle(Rectangle.X, DomModel.PriceToPixel(Rectangle.Top, _hoveredPrice), Rectangle.Width, Level2Model.Tick_HeightPixel);
-                    if (!_hoveredObject.CoversPointInObjectSpace(e.Location, rectangle))
+                    if (!_hoveredObject.낒(e.Location, rectangle))
                     {
-                        _hoveredObject.SetPosition(Point.Empty);
+                        _hoveredObject.낿(Point.Empty);
                         _hoveredObject.IsHover = false;
                         _hoveredObject = null;
                     }
@@ -856,7 +856,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     // The hit test uses the press row rather than the current row, so the part
                     // under the original press is what gets dragged.
                     Point pointObject = new Point(e.X, DomModel.PriceToPixel(Rectangle.Top, _mouseDownPrice) + Level2Model.Tick_HeightPixel / 2);
-                    var objectToDrag = _hoveredObject.HitTest(pointObject, rectangle);
+                    var objectToDrag = _hoveredObject.낿(pointObject, rectangle);
                     if (objectToDrag != null && objectToDrag.AllowDrag)
                     {
                         StartDrag(objectToDrag);
@@ -869,7 +869,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
                 if (_draggedObject != null)
                 {
-                    if (_draggedObject.IsDraggableField(kp))
+                    if (_draggedObject.낿(kp))
                     {
                         // The owner and this renderer both shift their dragged copies before
                         // CurrentDraggedPrice is updated, because the shift uses the old value as
@@ -917,7 +917,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     }
                 }
 
-                _hoveredObject?.MoveMouse(e.Location);
+                _hoveredObject?.낿(e.Location);
                 if (_hoveredObject != null)
                 {
                     result = true;
@@ -933,7 +933,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             CancelDrag();
             if (_hoveredObject != null)
             {
-                _hoveredObject.SetPosition(Point.Empty);
+                _hoveredObject.낿(Point.Empty);
                 _hoveredObject.IsHover = false;
                 _hoveredObject = null;
             }
@@ -984,9 +984,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     {
                         if (_draggedObject.Fake)
                         {
-                            foreach (VisibleObject level in _draggedObject.UniteChildVisibleObjects)
+                            foreach (VisibleObject level in _draggedObject.낒넎냔)
                             {
-                                ((IDraggableObject)level).EndDrag();
+                                ((IDraggableObject)level).낒();
                             }
                         }
                         else
@@ -996,7 +996,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                                 _draggedObject.CurrentDraggedPrice = double.NaN;
                             }
 
-                            ((IDraggableObject)_draggedObject).EndDrag();
+                            ((IDraggableObject)_draggedObject).낒();
                         }
 
                         // Both this renderer's and the owner's dragged copies are cleared, because
@@ -1035,19 +1035,19 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             {
                 if (e.Button == NativeMouseButtons.Right)
                 {
-                    visibleObject.Close();
+                    visibleObject.낿();
                     _clickHandled = true;
                     return true;
                 }
                 else if (e.Button == NativeMouseButtons.Middle)
                 {
-                    visibleObject.OnMiddleClick();
+                    visibleObject.냎();
                     _clickHandled = true;
                     return true;
                 }
 
                 Point point = e.Location;
-                var result = visibleObject.GetClickedObject(point, Rectangle.Width);
+                var result = visibleObject.낿(point, Rectangle.Width);
                 if (result != null)
                 {
                     // В случае, если мы кликнули по кнопке, то показывать контекстное меню не нужно.
@@ -1079,7 +1079,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             {
                 int num = DomModel.PixelToIndex(Rectangle.Y, _mouseLocation.Y);
                 double num2 = DomModel.IndexToPrice(num);
-                if (_draggedObject != null && _draggedObject.IsDraggableField(num2))
+                if (_draggedObject != null && _draggedObject.낿(num2))
                 {
                     OwnerRenderer?.ShiftDraggedObjects(num2, _draggedObject.CurrentDraggedPrice, _draggedObject.Fake);
                     ShiftDraggedObjects(num2, _draggedObject.CurrentDraggedPrice, _draggedObject.Fake);
@@ -1111,17 +1111,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             // The dragged price is cleared before EndDrag, so ending the drag does not commit a
             // move.
             _draggedObject.CurrentDraggedPrice = double.NaN;
-            ((IDraggableObject)_draggedObject).EndDrag();
+            ((IDraggableObject)_draggedObject).낒();
 
             // For real drags, children also lose their dragged and parent prices. Fake drags skip
             // this step.
             if (!_draggedObject.Fake)
             {
-                foreach (VisibleObject level in _draggedObject.UniteChildVisibleObjects)
+                foreach (VisibleObject level in _draggedObject.낒넎냔)
                 {
                     level.CurrentDraggedPrice = double.NaN;
                     level.ParentDraggedPrice = double.NaN;
-                    ((IDraggableObject)level).EndDrag();
+                    ((IDraggableObject)level).낒();
                 }
             }
 
@@ -1161,10 +1161,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             // object.
             _mouseDownPrice = _hoveredPrice;
 
-            VisibleObjectGroup visualGroup1 = visibleObject as VisibleObjectGroup;
-            if (visualGroup1 != null)
+            var enumerable = GroupItems(visibleObject);
+            if (enumerable != null)
             {
-                var enumerable = visualGroup1.GetObjects();
                 VisibleObject draggedObjects = null;
                 foreach (VisibleObject groupObject in enumerable)
                 {
@@ -1173,7 +1172,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                         if (draggedObjects == null)
                             draggedObjects = groupObject;
                         else
-                            draggedObjects = draggedObjects.Add(groupObject);
+                            draggedObjects = draggedObjects.낿(groupObject);
                     }
                 }
                 _draggedObject = draggedObjects;
@@ -1192,8 +1191,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 _draggedObject.CurrentDraggedPrice = _mouseDownPrice;
                 // Children are copied into the dragged maps of both renderers at their current
                 // prices, so each one moves with the parent.
-                OwnerRenderer?.AddDraggedObjects(_draggedObject.UniteChildVisibleObjects, _draggedObject.CurrentDraggedPrice);
-                AddDraggedObjects(_draggedObject.UniteChildVisibleObjects, _draggedObject.CurrentDraggedPrice);
+                OwnerRenderer?.AddDraggedObjects(_draggedObject.낒넎냔, _draggedObject.CurrentDraggedPrice);
+                AddDraggedObjects(_draggedObject.낒넎냔, _draggedObject.CurrentDraggedPrice);
             }
         }
 
@@ -1206,7 +1205,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             {
                 // The recursion runs first, so the grandchildren are moved into the dragged map
                 // before their parent child.
-                AddDraggedObjects(visibleObject.UniteChildVisibleObjects, price);
+                AddDraggedObjects(visibleObject.낒넎냔, price);
 
                 // A child that has a known price keeps it as its dragged start point. Otherwise it
                 // is placed at the parent's price.
@@ -1322,7 +1321,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
         {
             if (_visibleObjectsByPrice.TryGetValue(price, out var visObj))
             {
-                visObj.Close();
+                visObj.낿();
             }
         }
 
