@@ -178,9 +178,9 @@ public class DomControlTests
 
     // A working buy limit with an absolute take-profit, placed through the core, stands in the DOM's buy column as the
     // repository's order tool at its price and its TP tool at the TP's price; dragging the order one row down modifies it
-    // through the core: the new price, and the TP moved by as many ticks.
+    // through the core: the new price, and the TP moved by as many ticks; dragging the TP tool moves the TP.
     [Fact]
-    public void Dom_control_shows_an_order_and_its_take_profit_and_a_drag_of_the_order_modifies_it_through_the_core()
+    public void Dom_control_shows_an_order_and_its_take_profit_and_dragging_them_modifies_the_order_through_the_core()
     {
         var vendor = (DomControlTestVendor)connection.Value.Vendor;
         string id = "DOMD" + Guid.NewGuid().ToString("N")[..6];
@@ -207,15 +207,25 @@ public class DomControlTests
         Assert.Equal(("냤냀", "ScalperTakeProfitTool"), (byPrice[99d]!.GetType().Name, byPrice[101d]!.GetType().Name));
 
         var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
-        int x = buy.Rectangle.X + buy.Rectangle.Width / 2;
-        Mouse(control, "OnMouseMove", NativeMouseButtons.None, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 99) + 3));
-        Mouse(control, "OnMouseDown", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 99) + 3));
-        Mouse(control, "OnMouseMove", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 98.5) + 3));
-        Mouse(control, "OnMouseUp", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, 98.5) + 3));
+        void Drag(double from, double to)
+        {
+            int x = buy.Rectangle.X + buy.Rectangle.Width / 2;
+            Mouse(control, "OnMouseMove", NativeMouseButtons.None, new Point(x, model.PriceToPixel(buy.Rectangle.Top, from) + 3));
+            Mouse(control, "OnMouseDown", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, from) + 3));
+            Mouse(control, "OnMouseMove", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, to) + 3));
+            Mouse(control, "OnMouseUp", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, to) + 3));
+        }
 
-        Assert.True(SpinWait.SpinUntil(() => vendor.Modified.Any(m => m.OrderId == order.Id), 60000));
+        Drag(99, 98.5);
+        int Modified() { lock (vendor.Modified) return vendor.Modified.Count(m => m.OrderId == order.Id); }
+        Assert.True(SpinWait.SpinUntil(() => Modified() == 1, 60000));
         var modified = vendor.Modified.Single(m => m.OrderId == order.Id);
         Assert.Equal((98.5, 100.5), (modified.Price, modified.TakeProfit.Price));
+
+        Drag(101, 101.5);
+        Assert.True(SpinWait.SpinUntil(() => Modified() == 2, 60000));
+        modified = vendor.Modified.Last(m => m.OrderId == order.Id);
+        Assert.Equal((99d, 101.5), (modified.Price, modified.TakeProfit.Price));
     }
 
     private static void Mouse(DOMControl control, string method, NativeMouseButtons button, Point point)
