@@ -4,9 +4,10 @@ namespace TradingPlatform.BusinessLayer;
 public enum NettingType
 {
     Default,
-    OnePosition,
-    MultiPosition,
     OmniMulti,
+    MultiPosition,
+    // 3, as the parts name one-position netting by number (022's close workers, 007's P/L column, 046's break-even check)
+    OnePosition,
     Position = OnePosition,
     OneWay = OnePosition,
     OneWayMode = OnePosition,

@@ -315,6 +315,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
             ["stopPrice"] = D(o.StopPrice),
             ["symbol"] = o.Symbol,
             ["side"] = o.Side,
+            ["reduceOnly"] = o.ReduceOnly,
             ["timeInForce"] = o.TimeInForce,
             ["bookTime"] = o.Time,
             ["updateTime"] = o.UpdateTime,

@@ -1,7 +1,8 @@
 // Stand-in for the exchange's accounts and order handling (replacement server for tests): per API
 // key balances and orders; MARKET orders and crossing LIMIT orders fill at the best price, other
 // LIMIT orders rest and lock their funds; conditional (strategy) orders are kept apart;
-// transfers between the spot wallet and the futures wallets an account may keep apart.
+// transfers between the spot wallet and the futures wallets an account may keep apart. An order's side is taken under
+// the names SideNames lists (the exchange's; a test adds a client's marker for one).
 namespace BinanceServer;
 
 public sealed class ServerOrder
@@ -22,6 +23,8 @@ public sealed class ServerOrder
     public long UpdateTime { get; set; }
     /// <summary>True for a conditional (strategy) order of the portfolio-margin routes.</summary>
     public bool IsConditional { get; init; }
+    /// <summary>The order only reduces the position (reduceOnly=true).</summary>
+    public bool ReduceOnly { get; init; }
     /// <summary>Which order book of the account holds it: "spot", "margin" (settled as spot), "cm", "um", "dapi".</summary>
     public string Market { get; init; }
 }
@@ -66,6 +69,9 @@ public sealed class TradingState
     /// <summary>The margin orders' side effects (sideEffectType) that borrow what the order lacks.</summary>
     public HashSet<string> BorrowingSideEffects { get; } = new(StringComparer.Ordinal) { "MARGIN_BUY", "AUTO_BORROW_REPAY" };
 
+    /// <summary>The names an order's side is taken under (the exchange's own; a test adds a client's marker for one).</summary>
+    public Dictionary<string, string> SideNames { get; } = new(StringComparer.Ordinal) { ["BUY"] = "BUY", ["SELL"] = "SELL" };
+
     public Account AddAccount(string apiKey, string secretKey, IDictionary<string, decimal> balances)
     {
         var account = new Account { ApiKey = apiKey, SecretKey = secretKey };
@@ -90,8 +96,7 @@ public sealed class TradingState
     public ServerOrder NewOrder(Account account, string marketName, IDictionary<string, string> p, long now, bool conditional)
     {
         var s = GetSymbol(Get(p, "symbol"));
-        var side = Get(p, "side");
-        if (side is not ("BUY" or "SELL"))
+        if (!SideNames.TryGetValue(Get(p, "side") ?? "", out var side))
             throw new ApiError(400, -1117, "Invalid side.");
         var type = conditional ? Get(p, "strategyType") : Get(p, "type");
         if (type == null)
@@ -124,6 +129,7 @@ public sealed class TradingState
                 Time = now,
                 UpdateTime = now,
                 IsConditional = conditional,
+                ReduceOnly = string.Equals(Get(p, "reduceOnly"), "true", StringComparison.OrdinalIgnoreCase),
                 Market = marketName,
             };
 

@@ -61,4 +61,27 @@ public sealed class PortfolioMarginTests
         var account = connection.BusinessObjects.Accounts.Single();
         SpotFixture.WaitFor(() => account.AdditionalInfo?.TryGetItem("{낭냔}", out var item) == true && item.Value is double value && Math.Abs(value - Expected()) < 1e-6, "the total available balance");
     }
+
+    // A closing order of the position (one that carries its id, as the positions panel's take-profit does) goes through
+    // the portfolio-margin close worker: a reduce-only order of the position's size. Its side and type are the client's
+    // hidden names; the server takes the sell side's marker "{낭냆}" as the sell it stands for.
+    [Fact]
+    public void Closes_the_position_with_a_reduce_only_order_of_its_size()
+    {
+        var connection = Trading();
+        fixture.Server.Trading.SideNames["{낭냆}"] = "SELL";
+        SpotFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSD_PERP"), "the position");
+        var position = Core.Instance.Positions.Single(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSD_PERP");
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = position.Symbol, Account = position.Account, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 31000,
+            Quantity = position.Quantity, PositionId = position.Id, TimeInForce = TimeInForce.GTC,
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.Server.Trading.TryGetAccount(ApiKey, out var account);
+        var close = Assert.Single(fixture.Server.Trading.OpenOrders(account, "cm", true, "BTCUSD_PERP"));
+        Assert.Equal(("SELL", 300m, 31000m, true), (close.Side, close.Quantity, close.StopPrice, close.ReduceOnly));
+    }
 }
