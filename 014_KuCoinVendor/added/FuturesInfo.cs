@@ -1,5 +1,11 @@
 global using IFundingRateInfo = KuCoinVendor.Internal.IFundingInfo;
 global using ILeverageInfo = KuCoinVendor.Internal.ILeverageInfo;
+// The spot kline row JsonSpotCandleItemConverter fills is the part's FuturesCandle (the same bar).
+global using Candle = KuCoinVendor.Futures.FuturesCandle;
+// The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of added/Api/Common.
+global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
+global using KuCoinOrderSide = KuCoinVendor.Api.Common.OrderSide;
+global using KuCoinOrderType = KuCoinVendor.Api.Common.OrderType;
 
 namespace KuCoinVendor.Api
 {

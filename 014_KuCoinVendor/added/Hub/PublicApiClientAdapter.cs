@@ -12,6 +12,7 @@ namespace KuCoinVendor.Hub
     using global::KuCoinVendor.Api.Common;
     using global::KuCoinVendor.Api.Models;
     using global::KuCoinVendor.Futures;
+    using global::KuCoinVendor.Spot;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
@@ -28,7 +29,7 @@ namespace KuCoinVendor.Hub
     {
         protected readonly IClientSettings[] Settings;
         protected readonly KuCoinRestClient PublicRest;
-        protected readonly ConcurrentDictionary<string, SpotSymbolInfo> SpotSymbols = new();
+        protected readonly ConcurrentDictionary<string, SpotSymbol> SpotSymbols = new();
         private readonly ConcurrentDictionary<string, int> topics = new();
         protected KuCoinStream Stream;
         protected readonly KuCoinRestClient DerivativeRest;
@@ -79,7 +80,7 @@ namespace KuCoinVendor.Hub
             if (this.PublicRest == null)
                 return ConnectionResult.CreateSuccess();
 
-            var symbols = this.PublicRest.Get<SpotSymbolInfo[]>("/api/v1/symbols", token, out var error);
+            var symbols = this.PublicRest.Get<SpotSymbol[]>("/api/v1/symbols", token, out var error);
             if (!string.IsNullOrEmpty(error))
                 return ConnectionResult.CreateFail(error);
             foreach (var s in symbols ?? [])
@@ -177,7 +178,7 @@ namespace KuCoinVendor.Hub
             return info;
         }
 
-        protected MessageSymbol CreateSymbol(SpotSymbolInfo s) => new(s.Symbol)
+        protected MessageSymbol CreateSymbol(SpotSymbol s) => new(s.Symbol)
         {
             Name = s.Symbol,
             Description = s.BaseCurrency + "/" + s.QuoteCurrency,
@@ -186,11 +187,11 @@ namespace KuCoinVendor.Hub
             HistoryType = HistoryType.Last,
             ProductAssetId = s.BaseCurrency,
             QuotingCurrencyAssetID = s.QuoteCurrency,
-            MinLot = s.BaseMinSize,
-            MaxLot = s.BaseMaxSize > 0 ? s.BaseMaxSize : double.MaxValue,
-            LotStep = s.BaseIncrement,
-            TickSize = s.PriceIncrement,
-            VariableTickList = new List<VariableTick> { new(s.PriceIncrement) }
+            MinLot = s.BaseMinSize ?? 0,
+            MaxLot = s.BaseMaxSize > 0 ? s.BaseMaxSize.Value : double.MaxValue,
+            LotStep = s.BaseIncrement ?? 0,
+            TickSize = s.PriceIncrement ?? 0,
+            VariableTickList = new List<VariableTick> { new(s.PriceIncrement ?? 0) }
         };
 
         public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
@@ -341,13 +342,14 @@ namespace KuCoinVendor.Hub
             }
             else if (requestParameters.Aggregation is HistoryAggregationTick)
             {
-                var trades = this.PublicRest.Get<SpotTradeInfo[]>($"/api/v1/market/histories?symbol={requestParameters.SymbolId}", token, out _);
+                // The part's fill model, as the /market/match feed (time in nanoseconds).
+                var trades = this.PublicRest.Get<OrderFill[]>($"/api/v1/market/histories?symbol={requestParameters.SymbolId}", token, out _);
                 foreach (var t in (trades ?? []).OrderBy(t => t.Time))
                 {
-                    var at = FromMs(t.Time / 1_000_000);
+                    var at = t.Time;
                     if (at < requestParameters.FromTime.ToUniversalTime() || at > toTime)
                         continue;
-                    items.Add(new HistoryItemLast { TicksLeft = at.Ticks, Price = t.Price, Volume = t.Size, AggressorFlag = t.Side == "buy" ? AggressorFlag.Buy : AggressorFlag.Sell });
+                    items.Add(new HistoryItemLast { TicksLeft = at.Ticks, Price = t.Price.GetValueOrDefault(), Volume = t.Size.GetValueOrDefault(), AggressorFlag = t.Side == OrderSide.Buy ? AggressorFlag.Buy : AggressorFlag.Sell });
                 }
             }
 
