@@ -172,9 +172,9 @@ internal class HyperliquidAdapter
             var mid = i < contexts.Length ? NumberParser.ParseOrDefault(contexts[i].MidPx ?? contexts[i].MarkPx, 0d) : 0d;
             symbol.TickSize = TickSize(mid, symbol.MaxDecimals - symbol.SzDecimals);
             SymbolProvider.Add(symbol);
-            SymbolProvider.AddAsset(new HyperliquidAssetInfo { AssetId = symbol.Name, Name = symbol.Name });
+            SymbolProvider.AddAsset(new HyperliquidAssetInfo(symbol.Name, symbol.Name));
         }
-        SymbolProvider.AddAsset(new HyperliquidAssetInfo { AssetId = 낣.HyperliquidConstants.QuoteAsset, Name = 낣.HyperliquidConstants.QuoteAsset });
+        SymbolProvider.AddAsset(new HyperliquidAssetInfo(낣.HyperliquidConstants.QuoteAsset, 낣.HyperliquidConstants.QuoteAsset));
         return true;
     }
 
@@ -200,7 +200,7 @@ internal class HyperliquidAdapter
 
         var byIndex = reply.Tokens.ToDictionary(t => t.Index);
         foreach (var token in reply.Tokens)
-            SymbolProvider.AddAsset(new HyperliquidAssetInfo { AssetId = token.Name, Name = token.Name });
+            SymbolProvider.AddAsset(new HyperliquidAssetInfo(token.Name, token.Name));
 
         foreach (var pair in reply.Pairs)
         {

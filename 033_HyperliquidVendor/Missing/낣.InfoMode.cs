@@ -57,21 +57,14 @@ namespace 낣
 	{
 	}
 
-	internal static class 낣넂
+	/// <summary>
+	/// The open-orders reply under the name the open-order model reads: the part's HyperliquidOpenOrders, its order
+	/// (order type, time in force, trigger price and the rest) as 낿.
+	/// </summary>
+	internal class 낣넂 : HyperliquidVendor.Models.HyperliquidOpenOrders
 	{
-		/// <summary>
-		/// The order details that status messages do not carry: order type, time in force and trigger price.
-		/// </summary>
-		internal class 낿
+		internal class 낿 : Order
 		{
-			[Newtonsoft.Json.JsonProperty("orderType")]
-			public string OrderType { get; set; }
-
-			[Newtonsoft.Json.JsonProperty("tif")]
-			public string TIF { get; set; }
-
-			[Newtonsoft.Json.JsonProperty("triggerPx")]
-			public string TriggerPx { get; set; }
 		}
 	}
 }

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using HyperliquidVendor.Internal;
 using SymbolInfo = HyperliquidVendor.Internal.HyperliquidSymbolInfo;
-using AssetInfo = HyperliquidVendor.HyperliquidAssetInfo;
+using AssetInfo = HyperliquidVendor.HyperliquidSymbol;
 
 namespace HyperliquidVendor.Reserved;
 
