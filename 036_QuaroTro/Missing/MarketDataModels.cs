@@ -16,21 +16,6 @@ namespace QuaroTro.API
     /// <summary>The market-info push: the ticker model's fields.</summary>
     internal class QuavaBexMarketInfo : QuavaBexTicker { }
 
-    internal class QuavaBexQuote
-    {
-        [JsonPropertyName("bid")] public double BidPrice { get; set; }
-        [JsonPropertyName("bid_size")] public double BidSize { get; set; }
-        [JsonPropertyName("ask")] public double AskPrice { get; set; }
-        [JsonPropertyName("ask_size")] public double AskSize { get; set; }
-        [JsonPropertyName("timestamp")] public long Timestamp;
-        /// <summary>The timestamp (microseconds) as a time; QuavaBexSymbolSubscription sets it from the market info's time.</summary>
-        public DateTime Time
-        {
-            get => DateTimeOffset.FromUnixTimeMilliseconds(Timestamp / 1000).UtcDateTime;
-            set => Timestamp = new DateTimeOffset(DateTime.SpecifyKind(value, DateTimeKind.Utc)).ToUnixTimeMilliseconds() * 1000;
-        }
-    }
-
     /// <summary>
     /// The kinds of a market's subscription that QuavaBexSymbolSubscription keeps; no line of the part names a member.
     /// </summary>

@@ -159,7 +159,15 @@ namespace QuaroTro.API
                         tradeHandlers?.Invoke(market, trade);
                     break;
                 case QuotesChannel:
-                    quoteHandlers?.Invoke(market, data.Deserialize<QuavaBexQuote>(options));
+                    // The part's BestQuote carries no JSON names: its fields are read from the message's (time in microseconds).
+                    quoteHandlers?.Invoke(market, new QuavaBexQuote
+                    {
+                        BidPrice = data.GetProperty("bid").Deserialize<double>(options),
+                        BidSize = data.GetProperty("bid_size").Deserialize<double>(options),
+                        AskPrice = data.GetProperty("ask").Deserialize<double>(options),
+                        AskSize = data.GetProperty("ask_size").Deserialize<double>(options),
+                        Time = DateTimeOffset.FromUnixTimeMilliseconds(data.GetProperty("timestamp").GetInt64() / 1000).UtcDateTime,
+                    });
                     break;
                 case OrderBookChannel:
                     var book = data.Deserialize<QuavaBexOrderBook>(options);

@@ -6,6 +6,9 @@ global using QuavaBexMarket = 냂.MarketInfo;
 global using RabbitSymbol = 냂.MarketInfo;
 global using 냂낧 = 냂.MarketInfo;
 global using 냂낖 = 냂.ChartResolution;
+// A market's best bid and ask (the quotes channel, and the quote QuavaBexSymbolSubscription keeps from the market
+// statistics) is the part's BestQuote.
+global using QuavaBexQuote = 냂.BestQuote;
 global using TradingPlatform.BusinessLayer.Utils;
 global using MarketInfo = 냂.MarketInfo;
 global using QuavaBexConverters = 냂.Converter;
