@@ -280,7 +280,7 @@ namespace WooXVendor
         {
             if (!trade.Price.HasValue)
                 return;
-            this.PushMessage(new Last(symbol.SymbolId, trade.Price.Value, trade.Size ?? 0, TimeOrNow(trade.Time))
+            this.PushMessage(new Last(symbol.SymbolId, trade.Price.Value, trade.Qty ?? 0, TimeOrNow(trade.Time ?? default))
             {
                 AggressorFlag = ToAggressorFlag(trade.Side)
             });

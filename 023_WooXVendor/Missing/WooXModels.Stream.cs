@@ -14,34 +14,10 @@ namespace WooXVendor.Models
         internal long? Timestamp { get => this.timestamp; set => this.timestamp = value; }
     }
 
-    internal partial class WooXTicker
+    // The ticker's day bar (open, high, low, close, volume, amount, count, its time) is the part's WooXKline.
+    internal partial class WooXTicker : WooXKline
     {
-        internal long? timestamp;
-
-        [JsonProperty("open")]
-        public double? Open { get; set; }
-
-        [JsonProperty("high")]
-        public double? High { get; set; }
-
-        [JsonProperty("low")]
-        public double? Low { get; set; }
-
-        [JsonProperty("close")]
-        public double? Close { get; set; }
-
-        [JsonProperty("volume")]
-        public double? Volume { get; set; }
-
-        [JsonProperty("amount")]
-        public double? Amount { get; set; }
-
-        [JsonProperty("count")]
-        public long? Count { get; set; }
-
         internal long? Timestamp { get => this.timestamp; set => this.timestamp = value; }
-
-        public System.DateTime Time => TimeConverter.FromTimestamp(this.timestamp);
     }
 }
 

@@ -1,7 +1,11 @@
+// A trade of the public trade stream (WooXConnector.TradeReceived) is the part's WooXMarketTrade; the stream adapter
+// fills its time from the message's.
+global using WooXTradeUpdate = WooXVendor.Models.Private.WooXMarketTrade;
 using System;
 using System.Runtime.Serialization;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
+
 
 namespace WooXVendor
 {
@@ -40,25 +44,14 @@ namespace WooXVendor
 
         public override DateTime Time => TimeConverter.FromTimestamp(Timestamp);
     }
+}
 
-    /// <summary>A trade of the public trade stream (WooXConnector.TradeReceived).</summary>
-    internal class WooXTradeUpdate
+namespace WooXVendor.Models.Private
+{
+    /// <summary>What the part's stream models of one symbol (WooXMarketTrade) stand on: the symbol.</summary>
+    internal abstract class WooXSymbolMessage
     {
         [JsonProperty("symbol")]
         public string Symbol { get; set; }
-
-        [JsonProperty("price")]
-        public double? Price { get; set; }
-
-        [JsonProperty("size")]
-        public double? Size { get; set; }
-
-        [JsonProperty("side")]
-        public WooXSide? Side { get; set; }
-
-        [JsonProperty("ts")]
-        public long? Timestamp { get; set; }
-
-        public DateTime Time => TimeConverter.FromTimestamp(Timestamp);
     }
 }

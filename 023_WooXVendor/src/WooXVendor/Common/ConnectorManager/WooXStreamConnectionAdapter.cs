@@ -221,7 +221,7 @@ public class WooXStreamConnectionAdapter : IStreamConnectionAdapter
                 }
             case Constants.S38:
                 {
-                    message = ToResponseMessage<WooXTradeUpdate>();
+                    message = ToResponseMessage<WooXTradeUpdate>((r) => r.timestamp = timestamp);
                     break;
                 }
             case Constants.S39:
