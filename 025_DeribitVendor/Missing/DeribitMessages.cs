@@ -146,36 +146,13 @@ namespace DeribitVendor
         public long Timestamp { get; set; }
     }
 
-    /// <summary>What the socket client keeps per subscribed instrument: its channels and last quote and ticker.</summary>
-    internal class DeribitInstrumentState
+    /// <summary>
+    /// The instrument state the socket client keeps is the part's SymbolSubscription; the client asks it to take a
+    /// ticker under the name UpdateTicker (its Update: true when the day statistics, open interest or Greeks changed).
+    /// </summary>
+    internal static class DeribitInstrumentStateExtensions
     {
-        public List<string> ChannelSubs { get; } = new();
-
-        public bool IsUsedForSynthetic { get; set; }
-
-        public bool IsTickerSelfSubscribed { get; set; }
-
-        public bool HasSubscriptions => this.ChannelSubs.Count > 0 || this.IsUsedForSynthetic;
-
-        public DeribitQuote LastQuote { get; set; }
-
-        public decimal UnderlyingPrice { get; set; }
-
-        /// <summary>The last ticker, the instrument's day bar.</summary>
-        public DeribitTicker DayBar { get; set; }
-
-        /// <summary>Keeps the ticker; true when it is the first or its day values changed.</summary>
-        public bool UpdateTicker(DeribitTicker ticker)
-        {
-            var previous = this.DayBar;
-            this.DayBar = ticker;
-            return previous == null
-                || previous.LastPrice != ticker.LastPrice
-                || previous.BestBid != ticker.BestBid
-                || previous.BestAsk != ticker.BestAsk
-                || previous.OpenInterest != ticker.OpenInterest
-                || !previous.DefaultIV.Equals(ticker.DefaultIV);
-        }
+        internal static bool UpdateTicker(this DeribitInstrumentState state, DeribitTicker ticker) => state.Update(ticker);
     }
 }
 

@@ -23,6 +23,11 @@ global using 냎낶 = DeribitVendor.DeribitTradesResult;
 global using 냎냐 = DeribitVendor.DeribitSorting;
 global using 냎낕 = DeribitVendor.Entities.Ticker;
 global using DeribitTicker = DeribitVendor.Entities.Ticker;
+// The instrument state the socket client keeps is the part's SymbolSubscription, on the ticker's names it gives them.
+global using DeribitInstrumentState = TradingPlatform.VendorAPI.Deribit.SymbolSubscription;
+global using TickerNotification = DeribitVendor.Entities.Ticker;
+global using TickerStats = DeribitVendor.Entities.TickerStats;
+global using OptionGreeks = DeribitVendor.Entities.Greeks;
 global using 냎낢 = DeribitVendor.DeribitTrade;
 global using 냎남 = DeribitVendor.API.Auth;
 global using DeribitHistoryData = DeribitVendor.API.Candles;

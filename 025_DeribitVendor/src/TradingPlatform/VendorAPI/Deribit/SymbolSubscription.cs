@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using Quote = DeribitVendor.Entities.QuoteMessage;
 
 namespace TradingPlatform.VendorAPI.Deribit
 {
