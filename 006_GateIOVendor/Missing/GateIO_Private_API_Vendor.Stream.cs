@@ -4,7 +4,9 @@ namespace GateIOVendor
     using System.Collections.Generic;
     using System.Linq;
     using System.Threading;
+    using global::GateIOVendor.API;
     using global::GateIOVendor.API.Messages;
+    using global::GateIOVendor.API.REST.Models;
     using global::GateIOVendor.API.Websocket;
     using global::GateIOVendor.API.Websocket.Models;
     using Newtonsoft.Json.Linq;
@@ -135,17 +137,20 @@ namespace GateIOVendor
 
         private string OrderTypeOf(string orderId) => orderId != null && this.openOrders.TryGetValue(orderId, out var o) ? o.OrderTypeId : null;
 
-        private MessageTrade CreateSpotTrade(JObject t) => new((string)t["currency_pair"])
+        private MessageTrade CreateSpotTrade(JObject t) => this.CreateSpotTrade(t.ToObject<GateIOSpotPersonalTrade>());
+
+        /// <summary>A spot fill, the part's GateIOSpotPersonalTrade (its time in milliseconds).</summary>
+        private MessageTrade CreateSpotTrade(GateIOSpotPersonalTrade t) => new(t.SymbolName)
         {
-            TradeId = (string)t["id"],
+            TradeId = t.Id,
             AccountId = this.AccountId,
-            OrderId = (string)t["order_id"],
-            OrderTypeId = this.OrderTypeOf((string)t["order_id"]),
-            Side = (string)t["side"] == "sell" ? Side.Sell : Side.Buy,
-            Price = D(t["price"]),
-            Quantity = D(t["amount"]),
-            DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)D(t["create_time_ms"])).UtcDateTime,
-            Fee = new PnLItem { AssetID = (string)t["fee_currency"], Value = D(t["fee"]) }
+            OrderId = t.OrderId,
+            OrderTypeId = this.OrderTypeOf(t.OrderId),
+            Side = t.Side == GateIOSide.sell ? Side.Sell : Side.Buy,
+            Price = t.Price,
+            Quantity = t.Amount,
+            DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)D(t.CreateTimeMS)).UtcDateTime,
+            Fee = new PnLItem { AssetID = t.FeeCurrency, Value = t.Fee ?? 0 }
         };
 
         /// <summary>A futures fill: signed size in contracts (negative sells), fee in the settle currency.</summary>

@@ -1,4 +1,3 @@
-using GateIOVendor.API.REST.JsonConverters;
 using GateIOVendor.API.REST.Models;
 using Newtonsoft.Json;
 using System;
