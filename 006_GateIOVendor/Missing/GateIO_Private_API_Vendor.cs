@@ -66,8 +66,8 @@ namespace GateIOVendor
                 var spot = this.Client.Get("/spot/accounts", null, token, out error);
                 if (error != null)
                     return false;
-                foreach (var a in spot.OfType<JObject>())
-                    loaded.Add(this.SpotBalance((string)a["currency"], D(a["available"]), D(a["locked"])));
+                foreach (var a in spot.ToObject<GateIOSpotBalance[]>())
+                    loaded.Add(this.SpotBalance(a.Asset, a.AvailableAmount, a.LockedAmount));
             }
 
             foreach (var settle in this.Settles)
