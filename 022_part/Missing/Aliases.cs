@@ -1,6 +1,12 @@
 // One thing under two names: the hidden names the code uses for the settings bag, the connection's services, and
 // the last-trade records point at the named classes of src/_/BinanceVendor.cs.
 global using 낙냳 = 낙.BinanceVendorSettings;
+// The sub-vendors' base, which BinanceVendor names BinanceVendorBase, is the part's StreamVendor: the connection's context
+// and message factory (VendorContext and VendorFactory, their hidden names 낙낱 and 낙널), the shared repeater, the
+// disconnected flag its stream errors set, and the listener that joins the stream manager at Connect.
+global using BinanceVendorBase = BinanceVendor.StreamVendor;
+global using VendorContext = 낙.낙낱;
+global using VendorFactory = 낙.낙널;
 global using 낙냉 = 낙.BinanceVendorServices;
 global using 낙냰 = 낙.BinanceLastTradeInfo;
 global using 낙넆 = 낙.BinanceLastTradeInfoCollection;

@@ -513,4 +513,31 @@ internal static partial class co
     public static string 넌넑() => "{넌넑}";
 
     public static string 낒낡() => "{낒낡}";
+
+    // The part's stream base (StreamVendor): its listener id separator, stream name separator and log texts.
+    public static string 냎() => "{냎}";
+
+    public static string 낣() => "{낣}";
+
+    public static string 냬() => "{냬}";
+
+    public static string 납() => "{납}";
+
+    public static string 낷() => "{낷}";
+
+    public static string 냂() => "{냂}";
+
+    public static string 낤() => "{낤}";
+
+    public static string 냭() => "{냭}";
+
+    public static string 너() => "{너}";
+
+    public static string 난() => "{난}";
+
+    public static string 냣() => "{냣}";
+
+    public static string 넎() => "{넎}";
+
+    public static string 넌냳() => "{넌냳}";
 }

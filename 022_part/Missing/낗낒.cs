@@ -26,21 +26,14 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
     /// <summary>The exchange gives at most this many candles a request.</summary>
     private const int CandlesPerRequest = 1000;
 
-    private readonly StreamConnectionManagerConfig config;
     private readonly ConcurrentDictionary<string, 낙냷> orderBooks = new();
-    private IStreamConnectionManager streamManager;
 
     protected 낗낒(StreamConnectionManagerConfig config)
+        : base(config)
     {
-        this.config = config;
-        this.Id = Guid.NewGuid().ToString("N");
     }
 
     public IBinanceMarketDataClient ApiClient { get; set; }
-
-    public 낙.낙낱 Context { get; set; }
-
-    public 낙.낙널 Factory { get; set; }
 
     public TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor ExternalMarketDataVendor { get; set; }
 
@@ -49,11 +42,6 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
 
     /// <summary>Makes the order book keeper of a symbol subscribed for level2.</summary>
     public Func<낙냷> OrderBookProcessorFactory { get; set; }
-
-    public string Id { get; }
-
-    /// <summary>One stream manager per endpoint and library, shared by the listeners that name the same.</summary>
-    public StreamConnectionManagerKey ManagerKey => new(this.config.Endpoint, this.Context.Settings.StreamConnectionLibrary);
 
     public override ConnectionResult Connect(ConnectRequestParameters parameters)
     {
@@ -67,8 +55,6 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
             return ConnectionResult.CreateFail(a.co.냹(), null);
 
         this.Context.Cache.ExchangeInfo = exchangeInfo;
-        this.streamManager = StreamConnectionManagerFactory.RegisterListener(this, this.config);
-        this.Disconnected = false;
         if (this.ExternalMarketDataVendor != null)
         {
             var quoteQPDMask = QClientProvidedData.Quote | QClientProvidedData.Level2 | QClientProvidedData.DayBar | QClientProvidedData.VolumeAnalysis;
@@ -82,24 +68,18 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
             this.ExternalMarketDataVendor.NewMessage += this.OnExternalVendorMessage;
         }
 
+        // The part's stream base joins the connection's stream manager.
         return base.Connect(parameters);
     }
 
     public override void Disconnect()
     {
-        if (this.streamManager != null)
-        {
-            StreamConnectionManagerFactory.UnregisterListener(this);
-            this.streamManager = null;
-        }
-
         foreach (var processor in this.orderBooks.Values)
             processor.Dispose();
         this.orderBooks.Clear();
         if (this.ExternalMarketDataVendor != null)
             this.ExternalMarketDataVendor.NewMessage -= this.OnExternalVendorMessage;
         this.ExternalMarketDataVendor?.Disconnect();
-        this.Disconnected = true;
 
         base.Disconnect();
     }
@@ -127,10 +107,10 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
 
     /// <summary>Subscribes the symbol's streams of the given kinds ("symbol@kind", the symbol in lower case).</summary>
     private protected void 낿(string symbolId, string[] streams)
-        => this.streamManager?.Subscribe(this, this.ToStreams(symbolId, streams));
+        => this.Subscribe(this.ToStreams(symbolId, streams), null);
 
     private protected void 낒(string symbolId, string[] streams)
-        => this.streamManager?.Unsubscribe(this, this.ToStreams(symbolId, streams));
+        => this.Unsubscribe(this.ToStreams(symbolId, streams), null);
 
     /// <summary>Starts keeping the symbol's order book (level2): the snapshot with the first diff, its messages pushed.</summary>
     private protected void 납(string symbolId)
@@ -154,7 +134,7 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
     /// <summary>022 futures: a message of the connection's symbols the trading side pushes (symbol info after leverage changes).</summary>
     internal void Push(Message message) => this.PushMessage(message);
 
-    public virtual void OnMessage(StreamMetadata stream, object message)
+    public override void OnMessage(StreamMetadata stream, object message)
     {
         switch (message)
         {
@@ -176,10 +156,6 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
                 processor.ProcessDiffDepth(depth);
                 break;
         }
-    }
-
-    public void OnStreamReconnected(StreamConnectionKey streamConnectionKey)
-    {
     }
 
     /// <summary>A ticker update: kept as the symbol's last ticker and pushed as its day bar.</summary>

@@ -15,46 +15,20 @@ using TradingPlatform.BusinessLayer.Integration;
 /// </summary>
 internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListener
 {
-    private readonly StreamConnectionManagerConfig config;
-    private IStreamConnectionManager streamManager;
-
     /// <summary>The config of the account's stream manager (the account stream processor's); the ctor's when not set.</summary>
     private protected StreamConnectionManagerConfig? 낒냰냬;
 
     protected 낙냝(StreamConnectionManagerConfig config)
+        : base(config)
     {
-        this.config = config;
-        this.Id = Guid.NewGuid().ToString("N");
     }
 
-    public 낙낱 Context { get; init; }
-
-    public virtual 낙널 Factory { get; init; }
-
-    public string Id { get; }
-
-    private StreamConnectionManagerConfig StreamConfig => this.낒냰냬 ?? this.config;
-
-    public StreamConnectionManagerKey ManagerKey => new(this.StreamConfig.Endpoint, this.Context.Settings.StreamConnectionLibrary);
-
+    /// <summary>The part's stream base joins the account's stream manager (the account stream processor's config where set).</summary>
     public override ConnectionResult Connect(ConnectRequestParameters parameters)
     {
-        this.streamManager = StreamConnectionManagerFactory.RegisterListener(this, this.StreamConfig);
-        this.Disconnected = false;
+        this.config = this.낒냰냬 ?? this.config;
 
         return base.Connect(parameters);
-    }
-
-    public override void Disconnect()
-    {
-        if (this.streamManager != null)
-        {
-            StreamConnectionManagerFactory.UnregisterListener(this);
-            this.streamManager = null;
-        }
-
-        this.Disconnected = true;
-        base.Disconnect();
     }
 
     /// <summary>The exchange's plain order types: limit (good till cancel, immediate or cancel, fill or kill) and market.</summary>
@@ -65,22 +39,12 @@ internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListe
     };
 
     /// <summary>Subscribes the account's streams; the callback runs once the server confirmed them.</summary>
-    private protected void 낿(StreamMetadata[] streams, Action callback)
-    {
-        if (this.streamManager == null)
-        {
-            callback?.Invoke();
-            return;
-        }
+    private protected void 낿(StreamMetadata[] streams, Action callback) => this.Subscribe(streams, callback);
 
-        this.streamManager.Subscribe(this, streams, callback);
-    }
-
-    private protected void 낒(StreamMetadata[] streams, Action callback)
-        => this.streamManager?.Unsubscribe(this, streams, callback);
+    private protected void 낒(StreamMetadata[] streams, Action callback) => this.Unsubscribe(streams, callback);
 
     /// <summary>The account stream failed its check: the sub-vendor counts as disconnected, so the connection's ping says so.</summary>
-    private protected void 냶() => this.Disconnected = true;
+    private protected void 냶() => this.MarkDisconnected();
 
     /// <summary>
     /// 022 futures: connects the trading side anew (after its account stream's key expired): disconnect, then connect
@@ -90,13 +54,5 @@ internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListe
     {
         this.Disconnect();
         this.Connect(new ConnectRequestParameters { CancellationToken = this.Context.ConnectionCancellation });
-    }
-
-    public virtual void OnMessage(StreamMetadata stream, object message)
-    {
-    }
-
-    public virtual void OnStreamReconnected(StreamConnectionKey streamConnectionKey)
-    {
     }
 }
