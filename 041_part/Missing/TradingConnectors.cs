@@ -238,18 +238,20 @@ namespace HuobiGlobalFullVendor
                     .AddParam("size", "500");
                 foreach (var item in trading.SendSigned(HttpMethod.Get, "v1/order/matchresults", query, null, parameters.CancellationToken)["data"] ?? new JArray())
                 {
+                    // The part's match result; its side it leaves to the fill's order type, read beside it.
+                    var fill = item.ToObject<낣.HuobiGlobalMatchResult>();
                     var type = item["type"].ToObject<HuobiSpotOrderType>();
                     result.Add(new MessageTrade
                     {
-                        TradeId = (string)item["trade-id"] ?? (string)item["id"],
-                        SymbolId = (string)item["symbol"],
+                        TradeId = fill.TradeId.ToString(CultureInfo.InvariantCulture),
+                        SymbolId = fill.Symbol,
                         AccountId = AccountId,
-                        OrderId = (string)item["order-id"],
+                        OrderId = fill.OrderId.ToString(CultureInfo.InvariantCulture),
                         OrderTypeId = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit ? OrderType.Limit : OrderType.Market,
                         Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell,
-                        Price = double.Parse((string)item["price"], CultureInfo.InvariantCulture),
-                        Quantity = double.Parse((string)item["filled-amount"], CultureInfo.InvariantCulture),
-                        DateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime
+                        Price = fill.Price ?? 0,
+                        Quantity = fill.Size ?? 0,
+                        DateTime = fill.TradeTime ?? default
                     });
                 }
             }
