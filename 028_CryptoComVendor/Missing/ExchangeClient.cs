@@ -121,7 +121,7 @@ namespace 냶
 
         /// <summary>The open orders (private/get-open-orders).</summary>
         internal 냶낙[] 낭(CancellationToken token, out string error) =>
-            Items(Call<OrderList>(CryptoComWSMethods.OpenOrdersRequestMethod, new { }, token), r => r.Orders, out error);
+            Items(Call<CryptoComRestResponse<냶낙>>(CryptoComWSMethods.OpenOrdersRequestMethod, new { }, token), r => r.OrderList, out error);
 
         /// <summary>The positions (private/get-positions).</summary>
         internal 넌냛[] 넌(CancellationToken token, out string error) =>
@@ -138,7 +138,7 @@ namespace 냶
         internal 냶낙[] 낒(long from, long to, int pageSize, CancellationToken token, out string error)
         {
             RateLimits.GetDerivativeOrdersHistory.Wait();
-            return Items(Call<OrderList>(CryptoComWSMethods.OrderHistoryRequestMethod, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.Orders, out error);
+            return Items(Call<CryptoComRestResponse<냶낙>>(CryptoComWSMethods.OrderHistoryRequestMethod, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.OrderList, out error);
         }
 
         /// <summary>The symbol's tickers (public REST).</summary>
@@ -179,12 +179,6 @@ namespace 냶
         {
             error = reply.IsSuccess ? null : reply.Message ?? reply.Code.ToString();
             return reply.Result is T result ? items(result) ?? [] : [];
-        }
-
-        private class OrderList
-        {
-            [JsonProperty("order_list")]
-            public 냶낙[] Orders { get; set; }
         }
 
         private class PositionList

@@ -184,13 +184,7 @@ namespace CryptoComVendor.API
             Items(Call<UserTradesResponse<T>>(method, Range(from, to), token), r => r.TradesList, out error);
 
         private T[] Orders<T>(string method, object parameters, CancellationToken token, out string error) =>
-            Items(Call<OrderPage<T>>(method, parameters, token), r => r.Orders, out error);
-
-        private class OrderPage<T>
-        {
-            [JsonProperty("order_list")]
-            public T[] Orders { get; set; }
-        }
+            Items(Call<API.Entities.CryptoComRestResponse<T>>(method, parameters, token), r => r.OrderList, out error);
     }
 }
 
