@@ -125,7 +125,7 @@ namespace 냶
 
         /// <summary>The positions (private/get-positions).</summary>
         internal 넌냛[] 넌(CancellationToken token, out string error) =>
-            Items(Call<PositionList>(CryptoComWSMethods.GetPositionsRequestMethod, new { }, token), r => r.Positions, out error);
+            Items(Call<CryptoComVendor.API.Objects.Common.CryptoComResponseData<넌냛[]>>(CryptoComWSMethods.GetPositionsRequestMethod, new { }, token), r => r.Data, out error);
 
         /// <summary>A page of the user's trades in [from, to) (ms), newest first (private/get-trades, one a second).</summary>
         internal 냶냂[] 낿(long from, long to, int pageSize, CancellationToken token, out string error)
@@ -179,12 +179,6 @@ namespace 냶
         {
             error = reply.IsSuccess ? null : reply.Message ?? reply.Code.ToString();
             return reply.Result is T result ? items(result) ?? [] : [];
-        }
-
-        private class PositionList
-        {
-            [JsonProperty("data")]
-            public 넌냛[] Positions { get; set; }
         }
     }
 }
