@@ -2,6 +2,8 @@ namespace KuCoinVendor.Hub
 {
     using Newtonsoft.Json;
 
+    // The orders page (/api/v1/orders), the placed order's id and the cancelled ids are the part's 납냎<T>, 납낸 and 납낦.
+
     /// <summary>One order of /api/v1/orders (createdAt in milliseconds).</summary>
     internal class SpotOrderInfo
     {
@@ -14,20 +16,5 @@ namespace KuCoinVendor.Hub
         [JsonProperty("dealSize")] public double DealSize { get; set; }
         [JsonProperty("isActive")] public bool IsActive { get; set; }
         [JsonProperty("createdAt")] public long CreatedAt { get; set; }
-    }
-
-    internal class OrdersPage
-    {
-        [JsonProperty("items")] public SpotOrderInfo[] Items { get; set; } = [];
-    }
-
-    internal class PlacedOrder
-    {
-        [JsonProperty("orderId")] public string OrderId { get; set; }
-    }
-
-    internal class CancelledOrders
-    {
-        [JsonProperty("cancelledOrderIds")] public string[] CancelledOrderIds { get; set; } = [];
     }
 }
