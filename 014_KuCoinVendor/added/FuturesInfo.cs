@@ -2,6 +2,9 @@ global using IFundingRateInfo = KuCoinVendor.Internal.IFundingInfo;
 global using ILeverageInfo = KuCoinVendor.Internal.ILeverageInfo;
 // The spot kline row JsonSpotCandleItemConverter fills is the part's FuturesCandle (the same bar).
 global using Candle = KuCoinVendor.Futures.FuturesCandle;
+// The spot symbol's base and kind are the part's KuCoinSymbol and its kind KuCoinSymbolType.
+global using SymbolInfoBase = KuCoinVendor.Futures.KuCoinSymbol;
+global using SymbolKind = KuCoinVendor.Api.KuCoinSymbolType;
 // The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of added/Api/Common.
 global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
 global using KuCoinOrderSide = KuCoinVendor.Api.Common.OrderSide;
@@ -9,13 +12,14 @@ global using KuCoinOrderType = KuCoinVendor.Api.Common.OrderType;
 
 namespace KuCoinVendor.Api
 {
-    /// <summary>The kind of a futures-market symbol (FuturesContract decides it from its expiry).</summary>
+    /// <summary>The kind of a symbol (FuturesContract decides it from its expiry; SpotSymbol is Spot).</summary>
     internal enum KuCoinSymbolType
     {
         Futures,
         Perpetual,
         Index,
-        PremiumIndex
+        PremiumIndex,
+        Spot
     }
 }
 
