@@ -22,16 +22,6 @@ namespace PoloniexVendor
     }
 
     /// <summary>
-    /// Side of a public trade.
-    /// </summary>
-    internal enum PoloniexTradeSide
-    {
-        None,
-        Buy,
-        Sell,
-    }
-
-    /// <summary>
     /// Quote kinds of PoloniexConstants.GetQuoteType.
     /// </summary>
     internal enum PoloniexQuoteType

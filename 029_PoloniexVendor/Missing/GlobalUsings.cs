@@ -44,3 +44,5 @@ global using 낷냒 = PoloniexVendor.PoloniexAPI.Utilities.KeyValuePairElementCo
 global using PoloniexLevel1 = PoloniexVendor.PoloniexAPI.PoloniexQuote;
 global using PoloniexOrderBook = PoloniexVendor.PoloniexAPI.PoloniexOrderBookUpdate;
 global using PoloniexCommand = PoloniexVendor.PoloniexAPI.Utilities.PoloniexPushBase;
+// A public trade's side (PoloniexConstants.GetTradeSideString) is the part's PoloniexSide (none, buy, sell and the rest).
+global using PoloniexTradeSide = PoloniexVendor.PoloniexSide;
