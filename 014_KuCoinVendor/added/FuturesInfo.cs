@@ -5,6 +5,8 @@ global using Candle = KuCoinVendor.Futures.FuturesCandle;
 // The spot symbol's base and kind are the part's KuCoinSymbol and its kind KuCoinSymbolType.
 global using SymbolInfoBase = KuCoinVendor.Futures.KuCoinSymbol;
 global using SymbolKind = KuCoinVendor.Api.KuCoinSymbolType;
+// An account row's type (main, trade, margin) is the part's AccountKind.
+global using AccountType = KuCoinVendor.Internal.AccountKind;
 // The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of added/Api/Common.
 global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
 global using KuCoinOrderSide = KuCoinVendor.Api.Common.OrderSide;

@@ -139,7 +139,7 @@ namespace KuCoinVendor.Hub
         {
             var currency = (string)data["currency"];
             var kind = ((string)data["relationEvent"])?.Split('.')[0];
-            if (currency == null || !Enum.TryParse<global::KuCoinVendor.API.SpotExchange.Models.AccountType>(kind, true, out var type))
+            if (currency == null || !Enum.TryParse<global::KuCoinVendor.Internal.AccountKind>(kind, true, out var type))
                 return;
             var row = new global::KuCoinVendor.API.SpotExchange.Models.Account
             {
