@@ -12,7 +12,8 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
 namespace Panels.Tests;
 
-/// <summary>The DOM ladder's broker: a symbol with its book, limit/stop order types; placed orders rest at their price.</summary>
+/// <summary>The DOM ladder's broker: a symbol with its book, limit/stop order types; placed orders rest at their price, a
+/// market order opens a position at the ask (buy) or bid (sell), a closed position leaves.</summary>
 public class DomControlTestVendor : Vendor
 {
     public const string VENDOR_NAME = "Panels DOM control vendor";
@@ -20,6 +21,8 @@ public class DomControlTestVendor : Vendor
     public readonly List<PlaceOrderRequestParameters> Placed = new();
     public readonly List<string> Cancelled = new();
     public readonly List<ModifyOrderRequestParameters> Modified = new();
+    public readonly List<string> Closed = new();
+    private readonly Dictionary<string, (double Bid, double Ask)> quotes = new();
     private int lastId;
 
     public static VendorMetaData GetVendorMetaData() => new() { VendorName = VENDOR_NAME };
@@ -32,6 +35,8 @@ public class DomControlTestVendor : Vendor
 
     public void SendSymbol(string id, double bid, double ask)
     {
+        lock (this.quotes)
+            this.quotes[id] = (bid, ask);
         this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.5, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk });
         this.PushMessage(new Quote(id, bid, 1, ask, 1, DateTime.UtcNow));
     }
@@ -49,6 +54,13 @@ public class DomControlTestVendor : Vendor
         lock (this.Placed)
             this.Placed.Add(parameters);
         string id = "D" + Interlocked.Increment(ref this.lastId);
+        if (parameters.OrderTypeId == OrderType.Market)
+        {
+            lock (this.quotes)
+                this.PushMessage(new MessageOpenPosition(parameters.SymbolId) { PositionId = id, AccountId = parameters.AccountId, Side = parameters.Side, Quantity = parameters.Quantity,
+                    OpenPrice = parameters.Side == Side.Buy ? this.quotes[parameters.SymbolId].Ask : this.quotes[parameters.SymbolId].Bid, OpenTime = DateTime.UtcNow, OpenOrderId = id });
+            return TradingOperationResult.CreateSuccess(parameters.RequestId, id);
+        }
         this.PushMessage(new MessageOpenOrder(parameters.SymbolId)
         {
             OrderId = id, AccountId = parameters.AccountId, OrderTypeId = parameters.OrderTypeId, Side = parameters.Side, TotalQuantity = parameters.Quantity,
@@ -63,6 +75,14 @@ public class DomControlTestVendor : Vendor
         lock (this.Modified)
             this.Modified.Add(parameters);
         return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+    }
+
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
+    {
+        lock (this.Closed)
+            this.Closed.Add(parameters.PositionId);
+        this.PushMessage(new MessageClosePosition { PositionId = parameters.PositionId });
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.PositionId);
     }
 
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
@@ -226,6 +246,52 @@ public class DomControlTests
         Assert.True(SpinWait.SpinUntil(() => Modified() == 2, 60000));
         modified = vendor.Modified.Last(m => m.OrderId == order.Id);
         Assert.Equal((99d, 101.5), (modified.Price, modified.TakeProfit.Price));
+    }
+
+    // A position opened through the core stands in the DOM's buy column as the repository's position tool at its open
+    // price (painted with its side's brushes); a right click on it opens the close screen with the position; with a
+    // second position at that price the row is the position group, whose right click closes both through the core.
+    [Fact]
+    public void Dom_control_shows_an_open_position_at_its_open_price_and_closes_a_row_of_positions_through_the_core()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMQ" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, null);
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        var buy = Field<ScalperColumnRendererBase>(control, "bestBidRenderer");
+        var byPrice = Field<System.Collections.IDictionary>(buy, "_visibleObjectsByPrice");
+        void Open() => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 1, TimeInForce = TimeInForce.Day });
+
+        Open();
+        Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(100d), 60000));
+        Assert.Equal("냤냞", byPrice[100d]!.GetType().Name);
+        using (var bitmap = new Bitmap(600, 400))
+        using (var gr = Graphics.FromImage(bitmap))
+            buy.Draw(gr);
+        var position = Core.Instance.Positions.Single(p => p.Symbol == symbol);
+        var row = new Point(buy.Rectangle.X + 3, model.PriceToPixel(buy.Rectangle.Top, 100) + 3);
+        Click(control, NativeMouseButtons.Right, row);
+        lock (Headless.Commands)
+            Assert.Contains(Headless.Commands, c => c is ApplicationCommandOpenPlugin { Parameters: { } p } && p.ContainsValue(position));
+
+        Open();
+        Assert.True(SpinWait.SpinUntil(() => byPrice[100d]?.GetType().Name == "너날", 60000));
+        var ids = Core.Instance.Positions.Where(p => p.Symbol == symbol).Select(p => p.Id).ToList();
+        Click(control, NativeMouseButtons.Right, row);
+        Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Closed) return ids.Count == 2 && ids.All(vendor.Closed.Contains); }, 60000));
+        Assert.True(SpinWait.SpinUntil(() => !byPrice.Contains(100d), 60000));
     }
 
     private static void Mouse(DOMControl control, string method, NativeMouseButtons button, Point point)

@@ -141,7 +141,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRen
         protected override bool IsSupportedObject(ITradingObject tradingObject) => tradingObject is IOrder;
     }
 
-    /// <summary>The buy or the sell order column.</summary>
+    /// <summary>The buy or the sell order column: its side's orders and open positions.</summary>
     internal class SideBrushRenderer : BrushRenderer
     {
         public Side Side { get; }
@@ -152,6 +152,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRen
             Side = side;
         }
 
-        protected override bool IsSupportedObject(ITradingObject tradingObject) => tradingObject is IOrder order && order.Side == Side;
+        protected override bool IsSupportedObject(ITradingObject tradingObject) => tradingObject is IOrder or Position && tradingObject.Side == Side;
     }
 }

@@ -15,6 +15,8 @@ namespace 냤
         public TradingPlatform.BusinessLayer.Position 낒낻냁;
         public override string Id => this.낒낻냁.Id;
 
+        public override double ValidPrice => this.낒낻냁.OpenPrice;
+
         internal override TradingPlatform.BusinessLayer.Side? ToolSide => this.낒낻냁.Side;
 
         protected override IEnumerable<TextComponent> ToolInfoText
@@ -107,6 +109,7 @@ namespace 냤
             : base(owner)
         {
             this.낒낻냁 = position;
+            this.OnThemeChanged();
         }
 
         public override 난.난냏 낿(난.난냏 other)

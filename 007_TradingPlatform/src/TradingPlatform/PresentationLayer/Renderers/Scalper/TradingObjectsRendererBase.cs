@@ -163,6 +163,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             Core.Instance.OrderRemoved += OnOrderRemoved;
             Core.Instance.OrdersHistoryAdded += OnOrderHistoryAdded;
             Core.Instance.LocalOrders.Updated += OnLocalOrderUpdated;
+            Core.Instance.PositionAdded += OnPositionAdded;
+            Core.Instance.PositionRemoved += OnPositionRemoved;
             // Прокрутка шкалы.
             DomModel.Scrolled += OnScrolled;
         }
@@ -179,6 +181,22 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
         private void OnOrderRemoved(Order order)
         {
             RemoveOrder(order);
+        }
+
+        // A position stands at its open price (a changed position is announced again and its tool made anew).
+        private void OnPositionAdded(Position position)
+        {
+            if (Level2Model.Account != position.Account || !Level2Model.Symbol.IsSameAs(position.Symbol) || !IsSupportedObject(position))
+                return;
+
+            Add(position);
+            _clearCache?.Invoke();
+        }
+
+        private void OnPositionRemoved(Position position)
+        {
+            Remove(position);
+            _clearCache?.Invoke();
         }
 
         private void OnLocalOrderUpdated(object sender, LocalOrders.LocalOrderEventArgs args)
@@ -590,6 +608,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 foreach (var order in Core.Instance.GetOrdersAndLocalOrders().Where(order => IsSameSymbolAndAccount(order)))
                 {
                     AddOrder(order);
+                }
+                foreach (var position in Core.Instance.Positions)
+                {
+                    OnPositionAdded(position);
                 }
             }
             catch (Exception ex)
@@ -1147,6 +1169,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             Core.Instance.OrderRemoved -= OnOrderRemoved;
             Core.Instance.OrdersHistoryAdded -= OnOrderHistoryAdded;
             Core.Instance.LocalOrders.Updated -= OnLocalOrderUpdated;
+            Core.Instance.PositionAdded -= OnPositionAdded;
+            Core.Instance.PositionRemoved -= OnPositionRemoved;
             // OwnerRenderer is dropped so the owner is no longer referenced from here.
             OwnerRenderer = null;
             // Прокрутка шкалы.
