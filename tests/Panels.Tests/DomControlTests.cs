@@ -197,8 +197,9 @@ public class DomControlTests
     }
 
     // A working buy limit with an absolute take-profit, placed through the core, stands in the DOM's buy column as the
-    // repository's order tool at its price and its TP tool at the TP's price; dragging the order one row down modifies it
-    // through the core: the new price, and the TP moved by as many ticks; dragging the TP tool moves the TP.
+    // repository's order tool at its price, its TP tool in the sell column (the buy column's linked column) at the TP's
+    // price; dragging the order one row down modifies it through the core: the new price, and the TP moved by as many
+    // ticks; dragging the TP tool in the sell column moves the TP.
     [Fact]
     public void Dom_control_shows_an_order_and_its_take_profit_and_dragging_them_modifies_the_order_through_the_core()
     {
@@ -222,27 +223,29 @@ public class DomControlTests
         Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 99, Quantity = 2, TimeInForce = TimeInForce.GTC, TakeProfit = SlTpHolder.CreateTP(101, PriceMeasurement.Absolute) });
 
         var buy = Field<ScalperColumnRendererBase>(control, "bestBidRenderer");
+        var sell = Field<ScalperColumnRendererBase>(control, "bestAskRenderer");
         var byPrice = Field<System.Collections.IDictionary>(buy, "_visibleObjectsByPrice");
-        Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(99d) && byPrice.Contains(101d), 60000));
-        Assert.Equal(("냤냀", "ScalperTakeProfitTool"), (byPrice[99d]!.GetType().Name, byPrice[101d]!.GetType().Name));
+        var sellByPrice = Field<System.Collections.IDictionary>(sell, "_visibleObjectsByPrice");
+        Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(99d) && sellByPrice.Contains(101d), 60000));
+        Assert.Equal(("냤냀", "ScalperTakeProfitTool"), (byPrice[99d]!.GetType().Name, sellByPrice[101d]!.GetType().Name));
 
         var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
-        void Drag(double from, double to)
+        void Drag(ScalperColumnRendererBase column, double from, double to)
         {
-            int x = buy.Rectangle.X + buy.Rectangle.Width / 2;
-            Mouse(control, "OnMouseMove", NativeMouseButtons.None, new Point(x, model.PriceToPixel(buy.Rectangle.Top, from) + 3));
-            Mouse(control, "OnMouseDown", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, from) + 3));
-            Mouse(control, "OnMouseMove", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, to) + 3));
-            Mouse(control, "OnMouseUp", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(buy.Rectangle.Top, to) + 3));
+            int x = column.Rectangle.X + column.Rectangle.Width / 2;
+            Mouse(control, "OnMouseMove", NativeMouseButtons.None, new Point(x, model.PriceToPixel(column.Rectangle.Top, from) + 3));
+            Mouse(control, "OnMouseDown", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(column.Rectangle.Top, from) + 3));
+            Mouse(control, "OnMouseMove", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(column.Rectangle.Top, to) + 3));
+            Mouse(control, "OnMouseUp", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(column.Rectangle.Top, to) + 3));
         }
 
-        Drag(99, 98.5);
+        Drag(buy, 99, 98.5);
         int Modified() { lock (vendor.Modified) return vendor.Modified.Count(m => m.OrderId == order.Id); }
         Assert.True(SpinWait.SpinUntil(() => Modified() == 1, 60000));
         var modified = vendor.Modified.Single(m => m.OrderId == order.Id);
         Assert.Equal((98.5, 100.5), (modified.Price, modified.TakeProfit.Price));
 
-        Drag(101, 101.5);
+        Drag(sell, 101, 101.5);
         Assert.True(SpinWait.SpinUntil(() => Modified() == 2, 60000));
         modified = vendor.Modified.Last(m => m.OrderId == order.Id);
         Assert.Equal((99d, 101.5), (modified.Price, modified.TakeProfit.Price));

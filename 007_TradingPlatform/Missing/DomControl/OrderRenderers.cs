@@ -1,6 +1,7 @@
 // DOM control (h/domcontrol): the DOM ladder's order columns (buy, sell, buy+sell), written from DOMControl's calls on
-// TradingObjectsRendererBase (absent from the repository): they show the account's working orders on the symbol and
-// their SL/TP levels at their prices, and a pop-up of the orders at a row (SubOrdersRenderer).
+// the repository's TradingObjectsRendererBase: they show the account's working orders on the symbol (the buy and sell
+// columns also its open positions) and their SL/TP levels at their prices, and a pop-up of the orders at a row
+// (SubOrdersRenderer).
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -110,9 +111,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRen
     internal abstract class OrderRenderer : TradingObjectsRendererBase
     {
         internal OrderTypeLabels Labels { get; }
-
-        /// <summary>The opposite side's column.</summary>
-        public OrderRenderer OtherRenderer { get; set; }
 
         private protected OrderRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, IGetOrderParameters getOrderParameters, SubOrdersRenderer subOrders, IModifierKeys modifier, Action clearCache, OrderTypeLabels labels)
             : base(settings, dataModel, getOrderParameters, subOrders, modifier, clearCache, subOrders)

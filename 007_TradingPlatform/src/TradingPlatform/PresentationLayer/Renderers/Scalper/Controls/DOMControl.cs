@@ -1605,8 +1605,8 @@ public sealed class DOMControl :
 
         // The buy and sell columns reference each other, so each order column knows its opposite
         // side.
-        bestBidRenderer.OtherRenderer = bestAskRenderer;
-        bestAskRenderer.OtherRenderer = bestBidRenderer;
+        bestBidRenderer.OwnerRenderer = bestAskRenderer;
+        bestAskRenderer.OwnerRenderer = bestBidRenderer;
 
         // The total bar, background and header all share the same columnRenderers list instance.
         // Sorting or changing that list changes what they draw.
