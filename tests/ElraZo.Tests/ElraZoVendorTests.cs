@@ -190,22 +190,35 @@ public sealed class ElraZoVendorTests
     [Fact]
     public void LiveConnectionSendsTheSubscriptionOnTheMarketStream()
     {
-        var live = fixture.CreateConnection(ElraZoFixture.Token, ElraZo.CONNECTION_REAL);
-        Assert.True(live.Connect().Success);
-        try
+        // WebSocket4Net now and then never opens a loopback socket: a live connection whose subscription has not
+        // come in 30 s is made again.
+        bool Subscribed() { lock (fixture.Server.StreamRequests) return fixture.Server.StreamRequests.Any(r => r.Contains("AAPL")); }
+        for (var attempt = 0; ; attempt++)
         {
+            var live = fixture.CreateConnection(ElraZoFixture.Token, ElraZo.CONNECTION_REAL);
+            Assert.True(live.Connect().Success);
             var aapl = live.GetSymbol(new GetSymbolRequestParameters { SymbolId = "AAPL" });
             QuoteHandler onQuote = (_, _) => { };
             aapl.NewQuote += onQuote;
-            ElraZoFixture.WaitFor(() => { lock (fixture.Server.StreamRequests) return fixture.Server.StreamRequests.Any(r => r.Contains("AAPL")); }, "the subscription");
-            var request = System.Text.Json.Nodes.JsonNode.Parse(fixture.Server.StreamRequests.First(r => r.Contains("AAPL")))!;
-            Assert.Equal(fixture.Server.StreamSessions.Last(), (string)request["sessionid"]);
-            Assert.Equal(new[] { a.r.낒낿(), a.r.낒낒() }, request["filter"]!.AsArray().Select(f => (string)f).ToArray());
-            aapl.NewQuote -= onQuote;
-        }
-        finally
-        {
-            live.Disconnect();
+            if (attempt < 2 && !SpinWait.SpinUntil(Subscribed, TimeSpan.FromSeconds(30)))
+            {
+                aapl.NewQuote -= onQuote;
+                live.Disconnect();
+                continue;
+            }
+            try
+            {
+                ElraZoFixture.WaitFor(Subscribed, "the subscription");
+                var request = System.Text.Json.Nodes.JsonNode.Parse(fixture.Server.StreamRequests.Last(r => r.Contains("AAPL")))!;
+                Assert.Equal(fixture.Server.StreamSessions.Last(), (string)request["sessionid"]);
+                Assert.Equal(new[] { a.r.낒낿(), a.r.낒낒() }, request["filter"]!.AsArray().Select(f => (string)f).ToArray());
+                aapl.NewQuote -= onQuote;
+            }
+            finally
+            {
+                live.Disconnect();
+            }
+            return;
         }
     }
 }

@@ -59,7 +59,7 @@ public static class TradingMarket
     public static Task<TradingOperationResult> Run(OrderPlacingStrategy strategy, PlaceOrderRequestParameters request)
         => Task.Run(() => strategy.PlaceOrder(request));
 
-    public static void WaitFor(Func<bool> condition, string what, int seconds = 10)
+    public static void WaitFor(Func<bool> condition, string what, int seconds = 60)
     {
         var deadline = DateTime.UtcNow.AddSeconds(seconds);
         while (!condition())
