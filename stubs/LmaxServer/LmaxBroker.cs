@@ -39,8 +39,12 @@ public sealed class LmaxBroker : IDisposable
     private readonly Dictionary<string, Order> orders = new(); // key: instruction id
     private readonly Dictionary<long, decimal> positions = new();
     private readonly Dictionary<long, decimal> openCosts = new(); // quantity times fill price, summed
+    private readonly List<Deal> fills = new();
     private long nextOrderId = 1000;
     private long nextExecutionId = 1;
+
+    /// <summary>A fill the broker made: the execution, its order and when (UTC).</summary>
+    public sealed record Deal(DateTime Time, Execution Execution, string Account);
 
     private sealed class Session
     {
@@ -74,6 +78,12 @@ public sealed class LmaxBroker : IDisposable
     public string[] WorkingOrders
     {
         get { lock (sync) return orders.Values.Where(IsWorking).Select(o => o.InstructionId).ToArray(); }
+    }
+
+    /// <summary>The fills made from <paramref name="from"/> to <paramref name="to"/> (UTC, both ends in), oldest first.</summary>
+    public Deal[] FillsBetween(DateTime from, DateTime to)
+    {
+        lock (sync) return fills.Where(f => f.Time >= from && f.Time <= to).ToArray();
     }
 
     public decimal PositionOf(long instrumentId)
@@ -393,7 +403,9 @@ public sealed class LmaxBroker : IDisposable
     {
         order.FilledQuantity = order.Quantity;
         session.Events.Add(Event("order", order));
-        session.Events.Add(Event("execution", new Execution { ExecutionId = nextExecutionId++, Price = price, Quantity = order.Quantity, Order = order }));
+        var execution = new Execution { ExecutionId = nextExecutionId++, Price = price, Quantity = order.Quantity, Order = order };
+        fills.Add(new Deal(DateTime.UtcNow, execution, username));
+        session.Events.Add(Event("execution", execution));
         positions[order.InstrumentId] = PositionOfUnlocked(order.InstrumentId) + order.Quantity;
         openCosts[order.InstrumentId] = positions[order.InstrumentId] == 0 ? 0m : openCosts.GetValueOrDefault(order.InstrumentId) + order.Quantity * price;
         session.Events.Add(Event("position", new PositionEvent

@@ -1,10 +1,14 @@
+using Com.Lmax.Api;
+using Com.Lmax.Api.Order;
+using LMAXVendor;
+using LmaxServer;
 using TradingPlatform.BusinessLayer;
 
 namespace LmaxVendor.Tests;
 
 /// <summary>
 /// The vendor's report builders under the names GenerateReport calls (낗냲), behind the integrity guard as the other
-/// tests: the Expense report of a connection without FIX sessions reads no FIX trades.
+/// tests: the Expense report of a connection without FIX sessions reads no FIX trades; over FIX it lists the broker's fills.
 /// </summary>
 [Collection(LmaxCollection.Name)]
 public sealed class ReportTests
@@ -32,5 +36,37 @@ public sealed class ReportTests
         Assert.Equal(12, report.Columns.Count);
         Assert.Equal(ComparingType.DateTime, report.Columns[0].ValueType);
         Assert.Empty(report.Rows);
+    }
+
+    [Fact]
+    public void ExpenseReport_OverFix_ListsTheBrokersFills()
+    {
+        using var gateway = new LmaxFixGateway(fixture.Broker, LmaxFixture.User, LmaxFixture.Password);
+        LMAXFixClient.ORDER_DEMO_HOST = LMAXFixClient.MARKET_DEMO_HOST = "127.0.0.1";
+        LMAXFixClient.PORT = gateway.Port;
+        LMAXFixClient.SSL_ENABLE = false;
+        var client = new LmaxClient();
+        string error = null;
+        Assert.True(client.Connect(LmaxFixture.User, LmaxFixture.Password, LmaxClientConnectionType.NET_AND_FIX, ref error, true, CancellationToken.None), error);
+        try
+        {
+            client.GetInstruments(); // as the vendor lists its symbols after connecting
+            fixture.Broker.SetPrice(LmaxFixture.GbpUsd, 1.3000m, 1.3004m, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
+            Assert.True(client.PlaceOrder(new MarketOrderSpecification("5001", LmaxFixture.GbpUsd, -3m, Com.Lmax.Api.TimeInForce.ImmediateOrCancel, null, null), out string orderId), orderId);
+            DateTime from = DateTime.UtcNow.AddDays(-10), to = DateTime.UtcNow.AddMinutes(1);
+
+            Report report = 낗.낗냲.낿(Request(3, from, to), client, LmaxFixture.User, null);
+
+            var fills = fixture.Broker.FillsBetween(from, to);
+            Assert.Contains(fills, f => f.Execution.Order.OrderId == orderId);
+            Assert.Equal(8, report.Columns.Count);
+            Assert.Equal(fills.Select(f => (f.Execution.Order.OrderId, (double)Math.Abs(f.Execution.Quantity), f.Execution.Price, f.Execution.Quantity > 0 ? a.w.낒낽() : a.w.낒낦())),
+                report.Rows.Select(r => ((string)r.Cells[6].Value, (double)r.Cells[3].Value, (decimal)r.Cells[4].Value, (string)r.Cells[5].Value)));
+            Assert.Equal("GBP/USD", report.Rows.Single(r => (string)r.Cells[6].Value == orderId).Cells[7].Value);
+        }
+        finally
+        {
+            client.Disconnect();
+        }
     }
 }

@@ -54,13 +54,17 @@ namespace LMAXVendor
     internal sealed class LMAXFixClient : IApplication, IDisposable
     {
         #region Константы
-        // Демо-серверы LMAX FIX
-        private const string MARKET_DEMO_HOST   = "fix-marketdata.london-demo.lmax.com";
-        private const string ORDER_DEMO_HOST    = "fix-order.london-demo.lmax.com";
+        // Демо-серверы LMAX FIX (settable, as LmaxClient's LMAX_DEMO_URL/LMAX_URL, to point the sessions at another gateway)
+        internal static string MARKET_DEMO_HOST   = "fix-marketdata.london-demo.lmax.com";
+        internal static string ORDER_DEMO_HOST    = "fix-order.london-demo.lmax.com";
 
         // Реальные серверы LMAX FIX
-        private const string MARKET_REAL_HOST   = "fix-md.lmaxtrader.com";
-        private const string ORDER_REAL_HOST    = "fix.lmaxtrader.com";
+        internal static string MARKET_REAL_HOST   = "fix-md.lmaxtrader.com";
+        internal static string ORDER_REAL_HOST    = "fix.lmaxtrader.com";
+
+        // The gateways' port and TLS
+        internal static int PORT = 443;
+        internal static bool SSL_ENABLE = true;
 
         private const string DEMO_SENDER    = "LMXBDM";
         private const string DEMO_TARGET    = "LMXBD";
@@ -166,12 +170,15 @@ namespace LMAXVendor
             // Параметры соединения
             dict.SetString(SessionSettings.SOCKET_CONNECT_HOST, _host);
             // The gateway is reached over TLS on 443, not a plain FIX port.
-            dict.SetDouble(SessionSettings.SOCKET_CONNECT_PORT, 443);
-            dict.SetBool(SessionSettings.SSL_ENABLE, true);
+            dict.SetDouble(SessionSettings.SOCKET_CONNECT_PORT, PORT);
+            dict.SetBool(SessionSettings.SSL_ENABLE, SSL_ENABLE);
             dict.SetString(SessionSettings.TARGETCOMPID, _sender);
 
             // Параметры сессии
-            dict.SetBool(SessionSettings.USE_DATA_DICTIONARY, false);
+            // The FIX 4.4 dictionary beside the assembly: without one QuickFIX/n reads no repeating group, and the trade
+            // capture reports carry their side, order and account in one (NoSides).
+            dict.SetBool(SessionSettings.USE_DATA_DICTIONARY, true);
+            dict.SetString(SessionSettings.DATA_DICTIONARY, System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "FIX44.xml"));
             // Sequence numbers restart on each logon, so a store that lives only in memory is
             // enough.
             dict.SetBool(SessionSettings.RESET_ON_LOGON, true);
@@ -193,14 +200,17 @@ namespace LMAXVendor
             dict.SetBool(SessionSettings.SEND_REDUNDANT_RESENDREQUESTS, false);
 
             // Логгирование
-            dict.SetBool(SessionSettings.USE_LOCAL_TIME, true);
+            // The schedule: a whole day in TIME_ZONE below (QuickFIX/n wants its start and end, and refuses UseLocalTime
+            // beside a TimeZone).
+            dict.SetString(SessionSettings.START_TIME, "00:00:00");
+            dict.SetString(SessionSettings.END_TIME, "00:00:00");
             dict.SetString("SendLogonUsingUTCFormat", "N");
             dict.SetString(SessionSettings.TIME_ZONE, "CST6CDT");
             dict.SetBool(SessionSettings.RESET_ON_DISCONNECT, false);
             dict.SetString(SessionSettings.BEGINSTRING, Values.BeginString_FIX44);
 
             // Таймзона
-            dict.SetBool("MillisecondsInTimeStamp", false);
+            dict.SetString("TimestampPrecision", "Seconds"); // QuickFIX/n 1.14 names MillisecondsInTimeStamp=N so
 
             // The certificate file must sit next to the running assembly; with validation on, a
             // missing file stops the handshake.
