@@ -26,16 +26,12 @@ namespace 낗
         internal static void 낿(Assembly first, Assembly second) => LmaxVendor.MainFormVerificationHelper.Verify(first, second);
     }
 
-    /// <summary>The browser accounts' start (LmaxAccount.Initialize).</summary>
+    /// <summary>The browser accounts' start (LmaxAccount.Initialize) and the pages' CSV split (LmaxAccount.ParseCsv).</summary>
     internal interface 낗낪
     {
         void 낒();
 
-        /// <summary>
-        /// The pages' CSV text as records (LmaxAccount.ParseCsv). LmaxAccount is left out with the browser, and the
-        /// stand-ins below read no page, so there is no text to split.
-        /// </summary>
-        static List<string[]> 낒(string content) => new List<string[]>();
+        static List<string[]> 낒(string content) => LmaxAccount.ParseCsv(content);
     }
 
     /// <summary>Sign-in details of the browser accounts (their ConnectionParameters).</summary>
@@ -72,51 +68,34 @@ namespace 낗
         public double OpenPrice { get; }
     }
 
-    /// <summary>
-    /// Plain stand-in for the web browser accounts (WebSiteHelper for the trading site, LmaxFxAccount for the account
-    /// site; both left out, see the project file): no browser runs here, so a browser sign-in is refused, nothing is
-    /// read from the pages (no open positions, no open price) and the page's host is not reachable by ping.
-    /// </summary>
-    internal abstract class WebAccountStandIn : 낗낪
+    /// <summary>The trading site's browser account (WebSiteHelper) under the names the vendor calls.</summary>
+    internal sealed class 낗냅 : LmaxVendor.WebSiteHelper, 낗낪
     {
-        internal const string NoBrowser = "The web browser sign-in is not available: no browser runs here.";
+        void 낗낪.낒() => Initialize();
 
-        private bool initialized;
+        internal ConnectionResult 낿(낗냓 parameters, CancellationToken token) => Connect(parameters, token);
 
-        void 낗낪.낒() => initialized = true;
+        internal void 넌() => Disconnect();
 
-        internal ConnectionResult 낿(낗냓 parameters, CancellationToken token)
-        {
-            if (token.IsCancellationRequested)
-                return ConnectionResult.CreateCancelled(NoBrowser);
-            return ConnectionResult.CreateFail(initialized ? NoBrowser : "The web browser was not initialized.", null);
-        }
+        internal PingResult 낰() => Ping();
 
-        internal void 넌() => initialized = false;
+        internal Dictionary<string, 낗냷> 낒() => GetOpenPositions();
+
+        internal double 낒(string instrument) => GetMidPrice(instrument);
+
+        internal string 낿(ReportRequestParameters parameters, string address) => GetResponseForRequest(parameters, address);
     }
 
-    internal sealed class 낗냅 : WebAccountStandIn
+    /// <summary>The account site's browser account (LmaxFxAccount) under the names the vendor calls.</summary>
+    internal sealed class 낗낞 : LmaxFxAccount, 낗낪
     {
-        internal CultureInfo PageCultureInfo => CultureInfo.InvariantCulture;
+        void 낗낪.낒() => Initialize();
 
-        internal PingResult 낰() => new PingResult { State = PingEnum.Disconnected };
+        internal ConnectionResult 낿(낗냓 parameters, CancellationToken token) => Connect(parameters, token);
 
-        internal Dictionary<string, 낗냷> 낒() => new Dictionary<string, 낗냷>();
+        internal void 넌() => Disconnect();
 
-        internal double 낒(string orderId) => 낒().TryGetValue(orderId, out var record) ? record.OpenPrice : 0.0;
-
-        /// <summary>A report page's text for the request's dates (GetResponseForRequest): none without a signed-in browser.</summary>
-        internal string 낿(ReportRequestParameters parameters, string address) => string.Empty;
-    }
-
-    internal sealed class 낗낞 : WebAccountStandIn
-    {
-        /// <summary>The account statement's records (GetAccountStatement): none without a signed-in browser.</summary>
-        internal List<string[]> 낿(ReportRequestParameters parameters, out string error)
-        {
-            error = NoBrowser;
-            return new List<string[]>();
-        }
+        internal List<string[]> 낿(ReportRequestParameters parameters, out string error) => GetAccountStatement(parameters, out error);
     }
 
     /// <summary>A symbol's quote subscription state (OrderBookEventState): level one, all levels, the last book event.</summary>
@@ -193,25 +172,11 @@ namespace 낗
     /// <summary>The statement language of the account site's statement.</summary>
     internal enum 낗냛 { 낒낼낟, 낒낼남, 낒낼냆, 낒낼냘, 낒낼낺, 낒낼날 }
 
-    /// <summary>The vendor's PnL calculation switch; it holds what the calculation uses and is on only while connected.</summary>
-    internal sealed class 낗낱
+    /// <summary>The account refresher (AccountMessageGenerator): balance, funds and margin each second, the day's P/L.</summary>
+    internal sealed class 낗낱 : AccountMessageGenerator
     {
-        private readonly LmaxClient client;
-        private readonly 낗냅 siteHelper;
-        private readonly 낗낞 accountSite;
-        private readonly LMAXVendor.LMAXVendor vendor;
-        private readonly string login;
-
         public 낗낱(LmaxClient client, 낗냅 siteHelper, 낗낞 accountSite, LMAXVendor.LMAXVendor vendor, string login)
-        {
-            this.client = client;
-            this.siteHelper = siteHelper;
-            this.accountSite = accountSite;
-            this.vendor = vendor;
-            this.login = login;
-        }
-
-        internal bool Enable { get; set; }
+            : base(client, siteHelper, accountSite, vendor, login) { }
     }
 
     /// <summary>The toolkit (LMAXToolKit) under the names the vendor calls.</summary>

@@ -1589,6 +1589,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
     innerHTML,
     removeClass,
     show,
+    EvaluateJavascript, // 060's browser accounts: run the value as script
+    HtmlHideContent, // 060's browser accounts: hide the page content the value names
     Value = SetValue, // 046's settings screen's name for a group label's text
   }
 
@@ -1619,6 +1621,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     OwnerValue,
     Text,
     WindowSizeAction,
+    GetCallResult, // 060's browser accounts: the result of the script the element id holds
   }
 
   /// <summary>

@@ -102,21 +102,21 @@ namespace LMAXVendor
 				// push still happen.
 				try
 				{
-					message.Balance = helper.GetValue<double>(cashBalanceLabel, cashBalanceLabel, GetNormalizedValue);
+					message.Balance = helper.GetPageValue<double>(cashBalanceLabel, cashBalanceLabel, GetNormalizedValue);
 					info = message.AccountAdditionalInfo.FirstOrDefault(item => item.Id == availableFundsLabel);
 					if (info != null)
 					{
-						info.Value = helper.GetValue<double>(cashBalanceLabel, availableFundsLabel, GetNormalizedValue);
+						info.Value = helper.GetPageValue<double>(cashBalanceLabel, availableFundsLabel, GetNormalizedValue);
 					}
 					info = message.AccountAdditionalInfo.FirstOrDefault(item => item.Id == initialMarginLabel);
 					if (info != null)
 					{
-						info.Value = helper.GetValue<double>(cashBalanceLabel, initialMarginLabel, GetNormalizedValue);
+						info.Value = helper.GetPageValue<double>(cashBalanceLabel, initialMarginLabel, GetNormalizedValue);
 					}
 					info = message.AccountAdditionalInfo.FirstOrDefault(item => item.Id == accountValueLabel);
 					if (info != null)
 					{
-						info.Value = helper.GetValue<double>(cashBalanceLabel, accountValueLabel, GetNormalizedValue);
+						info.Value = helper.GetPageValue<double>(cashBalanceLabel, accountValueLabel, GetNormalizedValue);
 					}
 				}
 				catch (Exception exception)

@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 
 namespace LMAXVendor
 {
-    internal sealed class LmaxFxAccount : LmaxAccount
+    internal class LmaxFxAccount : LmaxAccount
     {
         private const string DemoAccountAddress = "https://account.london-demo.lmax.com";
         private const string LiveAccountAddress = "https://account.lmaxtrader.com";

@@ -447,7 +447,7 @@ namespace LMAXVendor
                     MarketDataRequest request = new MarketDataRequest(
                         new MDReqID(subscriptionMessageId + "MD"),
                         new SubscriptionRequestType(doSubscribe ? SubscriptionRequestType.SNAPSHOT_PLUS_UPDATES : SubscriptionRequestType.DISABLE_PREVIOUS_SNAPSHOT_PLUS_UPDATE_REQUEST),
-                        new MarketDepth(0));  // Полный стакан
+                        new QuickFix.Fields.MarketDepth(0));  // Полный стакан (qualified: 007 has a namespace MarketDepth)
 
                     request.SetField(new MDUpdateType(MDUpdateType.FULL_REFRESH));
 
