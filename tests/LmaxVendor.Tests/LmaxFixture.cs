@@ -46,6 +46,8 @@ public sealed class LmaxFixture : IDisposable
         instrument.Contract.ContractSize = 10000m;
         instrument.Contract.Currency = "USD";
         instrument.Contract.UnitOfMeasure = name[..3];
+        instrument.Commercial.AggressiveCommissionRate = 0.25m; // per 10,000 of notional
+        instrument.Commercial.MinimumCommission = 0.01m;
         return instrument;
     }
 

@@ -38,8 +38,8 @@ public sealed class ReportTests
         Assert.Empty(report.Rows);
     }
 
-    [Fact]
-    public void ExpenseReport_OverFix_ListsTheBrokersFills()
+    /// <summary>A client connected with FIX sessions (NET_AND_FIX) to the broker's FIX gateway, its instruments listed.</summary>
+    private void OverFix(Action<LmaxClient> test)
     {
         using var gateway = new LmaxFixGateway(fixture.Broker, LmaxFixture.User, LmaxFixture.Password);
         LMAXFixClient.ORDER_DEMO_HOST = LMAXFixClient.MARKET_DEMO_HOST = "127.0.0.1";
@@ -51,22 +51,51 @@ public sealed class ReportTests
         try
         {
             client.GetInstruments(); // as the vendor lists its symbols after connecting
-            fixture.Broker.SetPrice(LmaxFixture.GbpUsd, 1.3000m, 1.3004m, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
-            Assert.True(client.PlaceOrder(new MarketOrderSpecification("5001", LmaxFixture.GbpUsd, -3m, Com.Lmax.Api.TimeInForce.ImmediateOrCancel, null, null), out string orderId), orderId);
-            DateTime from = DateTime.UtcNow.AddDays(-10), to = DateTime.UtcNow.AddMinutes(1);
-
-            Report report = 낗.낗냲.낿(Request(3, from, to), client, LmaxFixture.User, null);
-
-            var fills = fixture.Broker.FillsBetween(from, to);
-            Assert.Contains(fills, f => f.Execution.Order.OrderId == orderId);
-            Assert.Equal(8, report.Columns.Count);
-            Assert.Equal(fills.Select(f => (f.Execution.Order.OrderId, (double)Math.Abs(f.Execution.Quantity), f.Execution.Price, f.Execution.Quantity > 0 ? a.w.낒낽() : a.w.낒낦())),
-                report.Rows.Select(r => ((string)r.Cells[6].Value, (double)r.Cells[3].Value, (decimal)r.Cells[4].Value, (string)r.Cells[5].Value)));
-            Assert.Equal("GBP/USD", report.Rows.Single(r => (string)r.Cells[6].Value == orderId).Cells[7].Value);
+            test(client);
         }
         finally
         {
             client.Disconnect();
         }
     }
+
+    private string Sell(LmaxClient client, string instructionId, decimal quantity)
+    {
+        fixture.Broker.SetPrice(LmaxFixture.GbpUsd, 1.3000m, 1.3004m, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds());
+        Assert.True(client.PlaceOrder(new MarketOrderSpecification(instructionId, LmaxFixture.GbpUsd, -quantity, Com.Lmax.Api.TimeInForce.ImmediateOrCancel, null, null), out string orderId), orderId);
+        return orderId;
+    }
+
+    [Fact]
+    public void ExpenseReport_OverFix_ListsTheBrokersFills() => OverFix(client =>
+    {
+        string orderId = Sell(client, "5001", 3m);
+        DateTime from = DateTime.UtcNow.AddDays(-10), to = DateTime.UtcNow.AddMinutes(1);
+
+        Report report = 낗.낗냲.낿(Request(3, from, to), client, LmaxFixture.User, null);
+
+        var fills = fixture.Broker.FillsBetween(from, to);
+        Assert.Contains(fills, f => f.Execution.Order.OrderId == orderId);
+        Assert.Equal(8, report.Columns.Count);
+        Assert.Equal(fills.Select(f => (f.Execution.Order.OrderId, (double)Math.Abs(f.Execution.Quantity), f.Execution.Price, f.Execution.Quantity > 0 ? a.w.낒낽() : a.w.낒낦())),
+            report.Rows.Select(r => ((string)r.Cells[6].Value, (double)r.Cells[3].Value, (decimal)r.Cells[4].Value, (string)r.Cells[5].Value)));
+        Assert.Equal("GBP/USD", report.Rows.Single(r => (string)r.Cells[6].Value == orderId).Cells[7].Value);
+    });
+
+    [Fact]
+    public void TradesReport_OverFix_ChargesEachFillTheCommissionOnItsNotional() => OverFix(client =>
+    {
+        // The trades report (GenerateReport 99) through the vendor's site helpers: the account statement (the charges) is
+        // read from the signed-out site first, then the FIX trades get their commission columns.
+        string orderId = Sell(client, "5101", 4m);
+        DateTime from = DateTime.UtcNow.AddHours(-1), to = DateTime.UtcNow.AddMinutes(1);
+
+        Report report = 낗.낗냲.낿(Request(99, from, to), client, new 낗.낗낞(), new 낗.낗냅(), LmaxFixture.User);
+
+        Assert.Equal(12, report.Columns.Count);
+        var row = report.Rows.Single(r => (string)r.Cells[6].Value == orderId);
+        // 0.25 per 10,000 of 4 lots x 10,000 x 1.3000 (the bid the sell filled at)
+        Assert.Equal(-0.25 * 4 * 10000 * 1.3 / 10000, (double)row.Cells[10].Value, 9);
+        Assert.Equal(fixture.Broker.FillsBetween(from, to).Length, report.Rows.Count);
+    });
 }
