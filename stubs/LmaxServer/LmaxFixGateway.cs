@@ -42,7 +42,7 @@ public sealed class LmaxFixGateway : IApplication, IDisposable
         int end = xml.IndexOf("</group>", dates, StringComparison.Ordinal);
         xml = xml[..dates] + xml[dates..end].Replace("<field name=\"TradeDate\" required=\"N\" />", "").Replace("<field name=\"TransactTime\" required=\"N\" />",
             "<field name=\"TransactTime\" required=\"N\" /><field name=\"TradeDate\" required=\"N\" />") + xml[end..];
-        dictionaryPath = Path.Combine(Path.GetTempPath(), $"lmax-fix44-{Environment.ProcessId}.xml");
+        dictionaryPath = Path.Combine(Path.GetTempPath(), $"lmax-fix44-{Guid.NewGuid():N}.xml");
         File.WriteAllText(dictionaryPath, xml);
 
         var settings = new SessionSettings();
