@@ -286,4 +286,33 @@ public class DomControlTests
         var order = byPrice[99d]!;
         Assert.Equal("BUY-LIMIT 2", order.GetType().GetProperty("Text")!.GetValue(order));
     }
+
+    // The DOM's book columns are src/_'s own (SizeColumn, the orders count 냤낹, the cumulative count 냤내): with no
+    // totals from the feed the size columns total the book's sides, the count column shows each level's orders (one quote
+    // each) and the bid cumulative count column the orders summed from the best bid down.
+    [Fact]
+    public void Dom_control_book_columns_total_the_sizes_and_count_the_orders_of_each_level()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMB" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+
+        var row = model.Items.ToDictionary(i => i.Price);
+        var column = (string name) => Field<ScalperColumnRendererBase>(control, name);
+        Assert.Equal((16d, 10d, 6d), (column("sizeRenderer").TotalValue, column("bidSizeRenderer").TotalValue, column("askSizeRenderer").TotalValue));
+        Assert.Equal(("1", "1", 4d), (column("countRenderer").GetCellText(row[99]), column("countRenderer").GetCellText(row[100]), column("countRenderer").TotalValue));
+        var cumulative = column("bidCummulativeCountRenderer");
+        Assert.Equal(("1", "2", null), (cumulative.GetCellText(row[99.5]), cumulative.GetCellText(row[99]), cumulative.GetCellText(row[100])));
+    }
 }

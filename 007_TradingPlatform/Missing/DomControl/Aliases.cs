@@ -13,3 +13,10 @@ global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
 global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;
 // The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings (dom20).
 global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;
+// The book columns' side, order-type provider and owner are the src/_ columns' hidden 너낦, 너낡 (cols20).
+global using Quantity = 너.너낦;
+global using IShowSpread = 너.너낡;
+// The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, 냤낹 and 냤내 (cols20).
+global using SizeRenderer = 냤.SizeColumn;
+global using CountRenderer = 냤.냤낹;
+global using CumulativeCountRenderer = 냤.냤내;

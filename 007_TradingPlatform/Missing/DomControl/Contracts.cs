@@ -11,24 +11,6 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 {
-    /// <summary>What a ladder's columns read from the control: the order type a click places and the spread state.</summary>
-    public interface IShowSpread
-    {
-        /// <summary>The order type a click on a size cell places (limit, or stop with Shift / the stop setting).</summary>
-        OrderType OrderType { get; }
-
-        /// <summary>The quantity editing overlay is shown (clicks don't trade then).</summary>
-        bool InEditQuantityMode { get; }
-
-        bool CollapseSpread { get; }
-
-        /// <summary>The price of the row under the mouse in a trading column (NaN: none).</summary>
-        double MouseOnPrice { get; }
-
-        /// <summary>The frame pen of the new order there (buy/sell colour).</summary>
-        Pen NewOrderRectanglePen { get; }
-    }
-
     /// <summary>A ladder whose columns share the width (fractions of it) or keep their own pixel widths.</summary>
     public interface IAutoSizeColumnsControl
     {
@@ -80,7 +62,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
     }
 
     /// <summary>A column showing trading objects (orders, SL/TP) by price.</summary>
-    public interface ITradingObjectsRenderer : IShowInSpread
+    public interface ITradingObjectsRenderer : 너.너낵
     {
         Symbol Symbol { get; }
 
@@ -130,5 +112,36 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 using (var text = new SolidBrush(TextColor))
                     gr.DrawString(Text, font, text, rectangle.X + 2, rectangle.Y);
         }
+    }
+}
+
+namespace 너
+{
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.PresentationLayer.Plugins;
+
+    /// <summary>What a ladder's columns read from the control: the order type a click places and the spread state
+    /// (the hidden name the src/_ columns and OrderHintRenderer take; IShowSpread is its alias, DomControl/Aliases.cs).</summary>
+    public interface 너낡
+    {
+        /// <summary>The order type a click on a size cell places (limit, or stop with Shift / the stop setting).</summary>
+        OrderType OrderType { get; }
+
+        /// <summary>The quantity editing overlay is shown (clicks don't trade then).</summary>
+        bool InEditQuantityMode { get; }
+
+        bool CollapseSpread { get; }
+
+        /// <summary>The price of the row under the mouse in a trading column (NaN: none).</summary>
+        double MouseOnPrice { get; }
+
+        /// <summary>The frame pen of the new order there (buy/sell colour).</summary>
+        Pen NewOrderRectanglePen { get; }
+    }
+
+    /// <summary>The owner of the src/_ book columns (the control, or the buy/sell order column beside them): the prices
+    /// of its trading objects, whose cells the columns mark (IShowInSpread under the columns' hidden name).</summary>
+    public interface 너낵 : IShowInSpread
+    {
     }
 }

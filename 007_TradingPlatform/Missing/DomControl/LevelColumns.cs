@@ -14,16 +14,23 @@ using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Renderers.LadderView.Model;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
+namespace 너
+{
+    /// <summary>Which side's rows a book column shows (the src/_ columns' hidden names; Quantity is its alias).</summary>
+    public enum 너낦
+    {
+        /// <summary>Both sides.</summary>
+        낒냶냐,
+        낒냶냝,
+        낒냶냜,
+        Best = 낒냶냐,
+        Bid = 낒냶냝,
+        Ask = 낒냶냜
+    }
+}
+
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
 {
-    /// <summary>Which side's rows a book column shows.</summary>
-    public enum Quantity
-    {
-        Best,
-        Bid,
-        Ask
-    }
-
     /// <summary>How a book column writes its quantity.</summary>
     public enum QuantityFormat
     {
@@ -110,7 +117,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         /// <summary>The pen of the new-order frame drawn around the row under the mouse (buy or sell colour).</summary>
         public Pen NewOrderRectanglePen => SideAt(MouseOnPrice) == Side.Sell ? (sellPen ??= new Pen(Application.Instance?.Themes?.SelectedTheme?.SellColor ?? Color.Red)) : (buyPen ??= new Pen(Application.Instance?.Themes?.SelectedTheme?.BuyColor ?? Color.Green));
 
-        protected ScalperTradingValueRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, IRenderingNativeControl nativeControl, IGetOrderParameters getOrderParameters, IShowSpread control, IShowInSpread tradeObjects, INativeWindow window)
+        protected ScalperTradingValueRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, IModifierKeys nativeControl, IGetOrderParameters getOrderParameters, IShowSpread control, IShowInSpread tradeObjects, INativeWindow window)
             : base(settings, model, nativeControl)
         {
             this.getOrderParameters = getOrderParameters;
@@ -199,26 +206,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
                 : base.GetCellTextColor(item);
     }
 
-    /// <summary>The book's size per row.</summary>
-    public class SizeRenderer : ScalperTradingValueRenderer
-    {
-        public SizeRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, IRenderingNativeControl nativeControl, IGetOrderParameters getOrderParameters, IShowSpread control, IShowInSpread tradeObjects, INativeWindow window)
-            : base(settings, model, nativeControl, getOrderParameters, control, tradeObjects, window) { }
-
-        protected override double GetValue(ScalperDataItemBase item) => item.Size;
-    }
-
-    /// <summary>The number of orders per row.</summary>
-    public class CountRenderer : ScalperTradingValueRenderer
-    {
-        public CountRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, IRenderingNativeControl nativeControl, IGetOrderParameters getOrderParameters, IShowSpread control, IShowInSpread tradeObjects, INativeWindow window)
-            : base(settings, model, nativeControl, getOrderParameters, control, tradeObjects, window) { }
-
-        protected override double GetValue(ScalperDataItemBase item) => item.NumberOrders;
-
-        protected override string Format(double value) => value.ToString("0", System.Globalization.CultureInfo.InvariantCulture);
-    }
-
     /// <summary>The money per row (size x price).</summary>
     public class MoneyRenderer : ScalperTradingValueRenderer
     {
@@ -236,18 +223,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         public CumulativeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl) { }
 
         protected override double GetValue(ScalperDataItemBase item) => item.CumulativeSize;
-
-        public override double TotalValue => double.NaN;
-    }
-
-    /// <summary>The side's number of orders summed from the best price to the row.</summary>
-    public class CumulativeCountRenderer : ScalperLevelValueRenderer
-    {
-        public CumulativeCountRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl) { }
-
-        protected override double GetValue(ScalperDataItemBase item) => item.CumulativeCount;
-
-        protected override string Format(double value) => value.ToString("0", System.Globalization.CultureInfo.InvariantCulture);
 
         public override double TotalValue => double.NaN;
     }

@@ -24,6 +24,7 @@ using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 public sealed class DOMControl :
     ScalperControlBase,
     IShowInSpread,
+    너.너낵,
     IShowSpread,
     IAutoSizeColumnsControl,
     ICollapsedSpreadControl,
