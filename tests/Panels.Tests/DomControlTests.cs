@@ -315,4 +315,54 @@ public class DomControlTests
         var cumulative = column("bidCummulativeCountRenderer");
         Assert.Equal(("1", "2", null), (cumulative.GetCellText(row[99.5]), cumulative.GetCellText(row[99]), cumulative.GetCellText(row[100])));
     }
+
+    // The DOM's book-changes columns are src/_'s own (냤냏 on ScalperRendererWithTradesProfile, fed by the model's
+    // liquidity changes): in the bid changes column, with its rise/fall colours set in its settings, a level whose size
+    // grew is written in the rise colour, one whose size then fell in the fall colour.
+    [Fact]
+    public void Dom_control_bid_book_changes_column_writes_a_grown_level_in_the_rise_colour_and_a_shrunk_one_in_the_fall_colour()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMQ" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowBidLiquidityChanges = true;
+        var column = Field<ScalperColumnRendererBase>(control, "bidLiquidityChangesRenderer");
+        var settings = column.Settings;
+        // the rise/fall text colours (their hidden key 남낳: a marker of its index)
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{qf#4828}").Value = new PairColor(Color.Green, Color.Red, null, null);
+        column.Settings = settings;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        Assert.True(SpinWait.SpinUntil(() =>
+        {
+            vendor.SendBook(id, [(99.5, 3), (99, 5)], [(100, 2), (100.5, 4)]);
+            lock (model.ObjectSynchronizer)
+                model.RecalculateItems();
+            return model.Items.Any(i => i.Price == 99 && i.Size == 5);
+        }, 60000));
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        var theme = Application.Instance.Themes.SelectedTheme;
+        // pixels of the row in the column where red (or green) stands out (the text is drawn smoothed over the row)
+        int Count(double price, Func<Color, int> channel)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X, column.Rectangle.Width).Sum(x => Enumerable.Range(top, model.Tick_HeightPixel)
+                .Select(y => bitmap.GetPixel(x, y)).Count(c => channel(c) - (c.R + c.G + c.B - channel(c)) / 2 > 60));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.Equal((true, 0), (Count(99, c => c.R) > 0, Count(99, c => c.G)));
+        Assert.Equal((true, 0), (Count(99.5, c => c.G) > 0, Count(99.5, c => c.R)));
+    }
 }

@@ -20,3 +20,7 @@ global using IShowSpread = 너.너낡;
 global using SizeRenderer = 냤.SizeColumn;
 global using CountRenderer = 냤.냤낹;
 global using CumulativeCountRenderer = 냤.냤내;
+global using IScalperCacheClientRenderer = 너.너냄;
+// The DOM's book changes and their numbers columns are src/_'s 냤냏 and 냤넂 (______.cs, ______.2.cs) (cols20).
+global using ScalperLiquidityChangesRenderer = 냤.냤냏;
+global using ScalperLiquidityChangesNumbersRenderer = 냤.냤넂;

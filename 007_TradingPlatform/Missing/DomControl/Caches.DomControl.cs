@@ -1,19 +1,18 @@
 // DOM control (h/domcontrol): what DOMControl asks of the model's caches (Missing/Scalper) and of ScalperStrings
-// (Missing/Ladder): resets by side and whether a shown column feeds on them.
+// (Missing/Ladder): resets by side. (Whether a shown column feeds on them is the calculators' own HasActiveClients: cols20
+// dropped the written one that hid it, so the caches never heard of it.)
+using System.Collections.Generic;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationChangesRenderers;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 {
-    internal partial class RecentCumulativeLevelsCache
+    /// <summary>The book-changes columns' provider (난냊): a price's level and all levels.</summary>
+    internal partial class LiquidityChangesCache : 난.난냊
     {
-        /// <summary>A shown column reads the cache (the control sets it when columns are shown or hidden).</summary>
-        public bool HasActiveClients { get; set; }
-    }
+        bool 난.난냊.낿(double price, out 너.너냩 level) => TryGetLevel(price, out level);
 
-    internal partial class LiquidityChangesCache
-    {
-        public bool HasActiveClients { get; set; }
+        IEnumerable<너.너냩> 난.난냊.냬() => GetLevels();
 
         /// <summary>Drops the changes counted for the side(s) of the cumulative, number and change columns.</summary>
         public void ResetCache(bool cumulative, bool numbers, bool liquidityChanges, ScalperLiquidityChangesDataType type)

@@ -55,12 +55,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
         event Action BookTypeChanged;
     }
 
-    /// <summary>A column that feeds on one of the model's caches (book changes, recent trades): the cache runs while one is active.</summary>
-    public interface IScalperCacheClientRenderer
-    {
-        bool IsActiveCacheClient { get; }
-    }
-
     /// <summary>A column showing trading objects (orders, SL/TP) by price.</summary>
     public interface ITradingObjectsRenderer : 너.너낵
     {
@@ -137,6 +131,13 @@ namespace 너
 
         /// <summary>The frame pen of the new order there (buy/sell colour).</summary>
         Pen NewOrderRectanglePen { get; }
+    }
+
+    /// <summary>A column that feeds on one of the model's caches (book changes, recent trades): the cache runs while one is active
+    /// (src/_'s hidden name; IScalperCacheClientRenderer is its alias).</summary>
+    public interface 너냄
+    {
+        bool IsActiveCacheClient { get; }
     }
 
     /// <summary>The owner of the src/_ book columns (the control, or the buy/sell order column beside them): the prices

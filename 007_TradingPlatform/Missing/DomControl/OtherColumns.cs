@@ -261,35 +261,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
             => Rectangle.Contains(e.Location) ? new[] { new NativeMenuItem { Text = loc._(nameof(SubscribeProviderReset)), Action = _ => providerReset?.Invoke() } } : null;
     }
 
-    /// <summary>The net change of the book's size at each price (added less taken).</summary>
-    internal class ScalperLiquidityChangesRenderer : ScalperLiquidityChangesRendererBase
-    {
-        public ScalperLiquidityChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            if (item == null)
-                return null;
-            var change = ChangeAt(item.Price);
-            var net = change.Added - change.Removed;
-            return net == 0 ? null : (net > 0 ? "+" : "-") + FormatQuantity(Math.Abs(net));
-        }
-    }
-
-    /// <summary>The size added and taken at each price, side by side.</summary>
-    internal class ScalperLiquidityChangesNumbersRenderer : ScalperLiquidityChangesRendererBase
-    {
-        public ScalperLiquidityChangesNumbersRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            if (item == null)
-                return null;
-            var change = ChangeAt(item.Price);
-            return change.Added == 0 && change.Removed == 0 ? null : $"+{FormatQuantity(change.Added)} -{FormatQuantity(change.Removed)}";
-        }
-    }
-
     /// <summary>The net book change summed from the best price out to each row of the side.</summary>
     internal class ScalperLiquidityCumulativeChangesRenderer : ScalperLiquidityChangesRendererBase
     {

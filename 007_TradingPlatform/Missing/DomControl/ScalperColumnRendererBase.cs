@@ -82,6 +82,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
         public void DetachFromWidthChanged(Action<ScalperColumnUpdate> handler) => widthChanged -= handler;
 
+        /// <summary>Asks the control for a width of the column.</summary>
+        protected void RaiseWidthChanged(int width) => widthChanged?.Invoke(new ScalperColumnUpdate(this, width));
+
         /// <summary>Widens/narrows the column to its widest cell text.</summary>
         public virtual void FitContentWidth()
         {
