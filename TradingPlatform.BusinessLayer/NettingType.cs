@@ -4,7 +4,9 @@ namespace TradingPlatform.BusinessLayer;
 public enum NettingType
 {
     Default,
-    OnePosition,
+    // cols20: 3, as the callers name one net position by number (007's P/L column, 046's breakeven check, 022's close
+    // orders: (NettingType)3)
+    OnePosition = 3,
     MultiPosition,
     OmniMulti,
     Position = OnePosition,

@@ -31,7 +31,7 @@ public class DomControlTestVendor : Vendor
 
     public void SendSymbol(string id, double bid, double ask)
     {
-        this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.5, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk });
+        this.PushMessage(new MessageSymbol(id) { Name = id, QuotingCurrencyAssetID = "USD", TickSize = 0.5, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk });
         this.PushMessage(new Quote(id, bid, 1, ask, 1, DateTime.UtcNow));
     }
 
@@ -42,6 +42,9 @@ public class DomControlTestVendor : Vendor
         dom.Asks.AddRange(asks.Select((a, i) => new Level2Quote(QuotePriceType.Ask, id, "a" + i, a.Price, a.Size, DateTime.UtcNow)));
         this.PushMessage(dom);
     }
+
+    public void SendPosition(string symbolId, string positionId, Side side, double quantity, double openPrice)
+        => this.PushMessage(new MessageOpenPosition(symbolId) { PositionId = positionId, AccountId = ACCOUNT_ID, Side = side, Quantity = quantity, OpenPrice = openPrice, OpenTime = DateTime.UtcNow });
 
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
     {
@@ -364,5 +367,53 @@ public class DomControlTests
         Assert.True(column.Rectangle.Width > 0);
         Assert.Equal((true, 0), (Count(99, c => c.R) > 0, Count(99, c => c.G)));
         Assert.Equal((true, 0), (Count(99.5, c => c.G) > 0, Count(99.5, c => c.R)));
+    }
+
+    // The DOM's P/L column is Plugins/Scalper's PnlColumn: with a long position of 2 lots opened at 99.5 on the account's
+    // one net position, each row shows the amount the position makes if closed at that price (in the symbol's quoting
+    // currency), the rows past the open price a profit and those below it a loss.
+    [Fact]
+    public void Dom_control_pnl_column_shows_the_positions_result_at_each_price()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMN" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        vendor.SendPosition(id, "P" + id, Side.Buy, 2, 99.5);
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == symbol), 60000));
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        control.ShowProfitLoss = true;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        var column = Field<ScalperColumnRendererBase>(control, "profitLossRenderer");
+        var settings = column.Settings;
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{LocalStrings.InProfitSetting}").Value = new PairColor(Color.Black, Color.Green, null, null);
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{LocalStrings.InLossSetting}").Value = new PairColor(Color.Black, Color.Red, null, null);
+        settings.OfType<SettingItemColor>().Single(i => i.Name == "{LocalStrings.OutProfitSetting}").Value = Color.Green;
+        settings.OfType<SettingItemColor>().Single(i => i.Name == "{LocalStrings.OutLossSetting}").Value = Color.Red;
+        column.Settings = settings;
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        // pixels of the row in the column where red (or green) stands out
+        int Count(double price, Func<Color, int> channel)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X, column.Rectangle.Width).Sum(x => Enumerable.Range(top, model.Tick_HeightPixel)
+                .Select(y => bitmap.GetPixel(x, y)).Count(c => channel(c) - (c.R + c.G + c.B - channel(c)) / 2 > 60));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.Equal((true, 0), (Count(100.5, c => c.G) > 0, Count(100.5, c => c.R)));
+        Assert.Equal((true, 0), (Count(99, c => c.R) > 0, Count(99, c => c.G)));
     }
 }

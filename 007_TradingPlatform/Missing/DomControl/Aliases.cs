@@ -24,3 +24,7 @@ global using IScalperCacheClientRenderer = 너.너냄;
 // The DOM's book changes and their numbers columns are src/_'s 냤냏 and 냤넂 (______.cs, ______.2.cs) (cols20).
 global using ScalperLiquidityChangesRenderer = 냤.냤냏;
 global using ScalperLiquidityChangesNumbersRenderer = 냤.냤넂;
+// The DOM's P/L column is Plugins/Scalper's PnlColumn; its cell style is src/_'s row style 너낽 of kind 너냵 (cols20).
+global using ProfitLossRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.PnlColumn;
+global using CellStyle = 너.너낽;
+global using CellStyleType = 너.너냵;

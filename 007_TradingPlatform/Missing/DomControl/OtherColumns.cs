@@ -278,32 +278,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         }
     }
 
-    /// <summary>The account's open P/L on the symbol if the price went to each row.</summary>
-    public class ProfitLossRenderer : ScalperColumnRenderer
-    {
-        public Symbol CurrentSymbol { get; set; }
-
-        public Account CurrentAccount { get; set; }
-
-        public ProfitLossRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
-        {
-            ContentAligment = NativeAlignment.Right;
-        }
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            var symbol = CurrentSymbol ?? Level2Model?.Symbol;
-            var account = CurrentAccount ?? Level2Model?.Account;
-            if (item == null || symbol == null || account == null)
-                return null;
-            var positions = Core.Instance.Positions.Where(p => p.Account == account && symbol.IsSameAs(p.Symbol)).ToArray();
-            if (positions.Length == 0)
-                return null;
-            var pnl = positions.Sum(p => (item.Price - p.OpenPrice) * p.Quantity * (p.Side == Side.Buy ? 1 : -1) * (double.IsNaN(symbol.LotSize) || symbol.LotSize == 0 ? 1 : symbol.LotSize));
-            return symbol.FormatPrice(pnl);
-        }
-    }
-
     public enum VolumeAnalysisRefreshMode
     {
         Calc,

@@ -85,8 +85,13 @@ namespace 냤
             return back.IsEmpty ? new 너.너낽(너.너냵.All, null, null, null) : new 너.너낽(너.너냵.Highlight, null, new SolidBrush(back), null);
         }
 
-        /// <summary>Draws a bracket around a cell.</summary>
-        protected void 낿(Graphics gr, Rectangle cell, Pen pen) => gr.DrawRectangle(pen, cell.X, cell.Y, cell.Width - 1, cell.Height - 1);
+        /// <summary>Draws a bracket on each side of a cell (a 4 px arm, a bar and a 4 px arm, 1 px inside the edge, as the
+        /// RendererView scalper renderers draw theirs).</summary>
+        protected void 낿(Graphics gr, Rectangle cell, Pen pen)
+        {
+            gr.DrawLines(pen, new[] { new Point(cell.X + 5, cell.Y + 1), new Point(cell.X + 1, cell.Y + 1), new Point(cell.X + 1, cell.Bottom - 1), new Point(cell.X + 5, cell.Bottom - 1) });
+            gr.DrawLines(pen, new[] { new Point(cell.Right - 5, cell.Y + 1), new Point(cell.Right - 1, cell.Y + 1), new Point(cell.Right - 1, cell.Bottom - 1), new Point(cell.Right - 5, cell.Bottom - 1) });
+        }
 
         /// <summary>The items of the column's context menu.</summary>
         public virtual IEnumerable<NativeMenuItem> GetContextMenuItems() => null;
@@ -159,7 +164,8 @@ namespace 너
     {
         All,
         Highlight,
-        낒냶냿
+        낒냶냿,
+        Bracket = 낒냶냿
     }
 
     /// <summary>How a histogram bar is coloured: its alpha by the value's share of the range, or solid.</summary>
