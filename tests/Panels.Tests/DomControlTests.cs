@@ -43,6 +43,9 @@ public class DomControlTestVendor : Vendor
         this.PushMessage(dom);
     }
 
+    public void SendTrade(string id, double price, double size, AggressorFlag side)
+        => this.PushMessage(new Last(id, price, size, DateTime.UtcNow) { AggressorFlag = side });
+
     public void SendPosition(string symbolId, string positionId, Side side, double quantity, double openPrice)
         => this.PushMessage(new MessageOpenPosition(symbolId) { PositionId = positionId, AccountId = ACCOUNT_ID, Side = side, Quantity = quantity, OpenPrice = openPrice, OpenTime = DateTime.UtcNow });
 
@@ -415,5 +418,50 @@ public class DomControlTests
         Assert.True(column.Rectangle.Width > 0);
         Assert.Equal((true, 0), (Count(100.5, c => c.G) > 0, Count(100.5, c => c.R)));
         Assert.Equal((true, 0), (Count(99, c => c.R) > 0, Count(99, c => c.G)));
+    }
+
+    // The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn: after the price
+    // traded up, the last price's row is filled with the column's buy colour (set in its settings) and no other row is.
+    [Fact]
+    public void Dom_control_recent_last_trade_size_column_marks_the_last_price_in_the_buy_colour_after_a_rise()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMT" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowRecentLastTradeSize = true;
+        var column = Field<ScalperColumnRendererBase>(control, "recentLastTradeSizeRenderer");
+        var settings = column.Settings;
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{InternalSettingNames.ScalperBuyBuy}").Value = new PairColor(Color.Black, Color.Green, null, null);
+        column.Settings = settings;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        vendor.SendTrade(id, 100, 2, AggressorFlag.Buy);
+        vendor.SendTrade(id, 100.5, 3, AggressorFlag.Buy);
+        Assert.True(SpinWait.SpinUntil(() =>
+        {
+            lock (model.ObjectSynchronizer)
+                model.RecalculateItems();
+            return model.Items.Any(i => i.Price == 100.5 && i.AdditionalType.HasFlag(ScalperDataItemAdditionalType.Last));
+        }, 60000));
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        // pixels of the row in the column where green stands out
+        int Green(double price)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X, column.Rectangle.Width).Sum(x => Enumerable.Range(top, model.Tick_HeightPixel)
+                .Select(y => bitmap.GetPixel(x, y)).Count(c => c.G - (c.R + c.B) / 2 > 60));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.Equal((true, 0), (Green(100.5) > 0, Green(100)));
     }
 }

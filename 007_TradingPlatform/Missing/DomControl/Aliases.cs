@@ -28,3 +28,6 @@ global using ScalperLiquidityChangesNumbersRenderer = 냤.냤넂;
 global using ProfitLossRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.PnlColumn;
 global using CellStyle = 너.너낽;
 global using CellStyleType = 너.너냵;
+// The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn, a cache client (cols20).
+global using RecentLastTradeSizeRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.Columns.RecentLastTradeSizeColumn;
+global using IClientColumn = 너.너냄;

@@ -7,6 +7,12 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationCh
 
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 {
+    internal partial class RecentCumulativeLevelsCache
+    {
+        /// <summary>The volumes traded at a price (the last-trade columns' name).</summary>
+        public bool TryGetValue(double price, out 너.너냿 level) => this.낿(price, out level);
+    }
+
     /// <summary>The book-changes columns' provider (난냊): a price's level and all levels.</summary>
     internal partial class LiquidityChangesCache : 난.난냊
     {

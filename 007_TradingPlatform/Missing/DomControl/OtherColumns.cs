@@ -202,34 +202,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         protected override double Select((double Buy, double Sell) level) => level.Buy;
     }
 
-    /// <summary>All volume traded per price.</summary>
-    public class RecentLastTradeSizeRenderer : ScalperColumnRenderer, IScalperCacheClientRenderer
-    {
-        /// <summary>The column was reset or shown/hidden (the control re-checks the cache's clients).</summary>
-        public event Action ResetEvent;
-
-        public bool IsActiveCacheClient => Visible;
-
-        public override bool Visible
-        {
-            get => base.Visible;
-            set
-            {
-                base.Visible = value;
-                ResetEvent?.Invoke();
-            }
-        }
-
-        public RecentLastTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
-        {
-            ContentAligment = NativeAlignment.Right;
-        }
-
-        public override string GetCellText(ScalperDataItemBase item)
-            => item != null && DomModel?.RecentCumulativeLevelsCache != null && DomModel.RecentCumulativeLevelsCache.TryGetLevel(item.Price, out var level) && level.Buy + level.Sell > 0
-                ? FormatQuantity(level.Buy + level.Sell) : null;
-    }
-
     /// <summary>Book changes per price (size added and taken since the cache was reset), for the bid, ask or both sides.</summary>
     internal abstract class ScalperLiquidityChangesRendererBase : ScalperColumnRenderer, IScalperCacheClientRenderer
     {

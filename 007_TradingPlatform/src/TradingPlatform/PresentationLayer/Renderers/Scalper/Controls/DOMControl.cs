@@ -1553,7 +1553,7 @@ public sealed class DOMControl :
 
         priceRenderer.PriceUpdated += ResetScale;
         priceRenderer.PriceTicked += RecentCumulativeSizeVisabilityChanged;
-        recentLastTradeSizeRenderer.ResetEvent += RecentCumulativeSizeVisabilityChanged;
+        recentLastTradeSizeRenderer.OnVisibleChanged += RecentCumulativeSizeVisabilityChanged;
 
         // This array order defines the default DisplayOrder of each column, counting up from 0.
         // Changing it changes the default layout and the saved order of new panels.
@@ -1779,7 +1779,7 @@ public sealed class DOMControl :
 
         if (recentLastTradeSizeRenderer != null)
         {
-            recentLastTradeSizeRenderer.ResetEvent -= RecentCumulativeSizeVisabilityChanged;
+            recentLastTradeSizeRenderer.OnVisibleChanged -= RecentCumulativeSizeVisabilityChanged;
         }
 
         positionInfoRenderer?.Dispose();
