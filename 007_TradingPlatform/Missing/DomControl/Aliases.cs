@@ -31,3 +31,5 @@ global using CellStyleType = 너.너냵;
 // The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn, a cache client (cols20).
 global using RecentLastTradeSizeRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.Columns.RecentLastTradeSizeColumn;
 global using IClientColumn = 너.너냄;
+// The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s 냤냥 (cols20).
+global using ScalperLiquidityChangesRendererBase = 냤.냤냥;

@@ -1,6 +1,6 @@
 // DOM control (h/domcontrol): the DOM ladder's other columns, written from DOMControl's calls (absent from the
-// repository): price, order comments, recent trade sizes (from the model's recent-trades cache), book changes (from its
-// liquidity-changes cache), P/L at each price and the volume-analysis columns (trades per price since the column was
+// repository): price, order comments, recent trade sizes (from the model's recent-trades cache), cumulative book changes
+// (from its liquidity-changes cache) and the volume-analysis columns (trades per price since the column was
 // (re)calculated).
 using System;
 using System.Collections.Concurrent;
@@ -202,51 +202,30 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         protected override double Select((double Buy, double Sell) level) => level.Buy;
     }
 
-    /// <summary>Book changes per price (size added and taken since the cache was reset), for the bid, ask or both sides.</summary>
-    internal abstract class ScalperLiquidityChangesRendererBase : ScalperColumnRenderer, IScalperCacheClientRenderer
+    /// <summary>The cumulative book changes: the sum of a price's size changes since the values were last reset (the
+    /// liquidity changes' cumulative values), per side, on src/_'s book-changes base (no repository twin; cols20).</summary>
+    internal class ScalperLiquidityCumulativeChangesRenderer : 냤.냤냥
     {
-        protected readonly LiquidityChangesCache Cache;
-        private Action providerReset;
-
-        public ScalperLiquidityChangesDataType DataType { get; set; }
-
-        public bool IsActiveCacheClient => Visible;
-
-        protected ScalperLiquidityChangesRendererBase(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        public ScalperLiquidityCumulativeChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl)
         {
-            Cache = cache;
+            AllowPositiveNegativeColors = true;
         }
 
-        public void SubscribeProviderReset(Action handler) => providerReset += handler;
+        public override string ColumnId => nameof(ScalperLiquidityCumulativeChangesRenderer) + DataType;
 
-        protected (double Added, double Removed) ChangeAt(double price)
+        /// <summary>A rise is written in the rise colours, a fall in the fall colours, no change in the row's text colour.</summary>
+        protected override (double bidSize, Brush BidBrush, Brush BidBackgoundBrush, double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.너냩 item, int index)
         {
-            (double Added, double Removed) total = (0, 0);
-            if (DataType != ScalperLiquidityChangesDataType.Ask && Cache.TryGetChange(ScalperDataItemType.Bid, price, out var bid))
-                total = (total.Added + bid.Added, total.Removed + bid.Removed);
-            if (DataType != ScalperLiquidityChangesDataType.Bid && Cache.TryGetChange(ScalperDataItemType.Ask, price, out var ask))
-                total = (total.Added + ask.Added, total.Removed + ask.Removed);
-            return total;
+            var text = 넌(index);
+            return (item.Bid.Cumulative, item.Bid.Cumulative == 0 ? text : item.Bid.Cumulative > 0 ? 낒냩넆 : 낒냩냺, item.Bid.Cumulative > 0 ? 낒냩냈 : 낒냩냫,
+                item.Ask.Cumulative, item.Ask.Cumulative == 0 ? text : item.Ask.Cumulative > 0 ? 낒냩넆 : 낒냩냺, item.Ask.Cumulative > 0 ? 낒냩냈 : 낒냩냫);
         }
 
-        public override IEnumerable<NativeMenuItem> GetMenuItems(NativeMouseEventArgs e)
-            => Rectangle.Contains(e.Location) ? new[] { new NativeMenuItem { Text = loc._(nameof(SubscribeProviderReset)), Action = _ => providerReset?.Invoke() } } : null;
-    }
-
-    /// <summary>The net book change summed from the best price out to each row of the side.</summary>
-    internal class ScalperLiquidityCumulativeChangesRenderer : ScalperLiquidityChangesRendererBase
-    {
-        public ScalperLiquidityCumulativeChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
-
-        public override string GetCellText(ScalperDataItemBase item)
+        /// <summary>The side's greatest and least absolute sum (its histogram's scale); (0, 0) without levels.</summary>
+        protected override (double min, double max) 낿(ScalperLiquidityChangesDataType dataType)
         {
-            var items = Level2Model?.Items?.ToArray();
-            if (item == null || items == null)
-                return null;
-            var sameSide = items.Where(i => i != null && i.Type == item.Type && i.Type != ScalperDataItemType.Spread);
-            var fromBest = item.Type == ScalperDataItemType.Ask ? sameSide.Where(i => i.Price <= item.Price) : sameSide.Where(i => i.Price >= item.Price);
-            var sum = fromBest.Sum(i => { var c = ChangeAt(i.Price); return c.Added - c.Removed; });
-            return sum == 0 ? null : (sum > 0 ? "+" : "-") + FormatQuantity(Math.Abs(sum));
+            var values = 낒냩냍.냬().Select(l => Math.Abs((dataType == ScalperLiquidityChangesDataType.Ask ? l.Ask : l.Bid).Cumulative)).DefaultIfEmpty(0).ToArray();
+            return (values.Max(), values.Min());
         }
     }
 
