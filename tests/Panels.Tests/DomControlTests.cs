@@ -464,4 +464,40 @@ public class DomControlTests
         Assert.True(column.Rectangle.Width > 0);
         Assert.Equal((true, 0), (Green(100.5) > 0, Green(100)));
     }
+
+    // The DOM's comment column is src/_'s price notes column (냤낝): a click on a row asks the host to open the note
+    // editor over it (an open-plugin command carrying the note and a callback); the text entered there becomes the row's
+    // note, which the row's menu then offers to edit or remove (besides clearing all notes).
+    [Fact]
+    public void Dom_control_notes_column_keeps_the_note_entered_for_a_row()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMO" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowComments = true;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        var column = Field<ScalperColumnRendererBase>(control, "scalperOrderCommentRenderer");
+        var row = new Point(column.Rectangle.X + 3, model.PriceToPixel(column.Rectangle.Top, 99) + 3);
+        int MenuItems() => column.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, row.X, row.Y, 0)).Count();
+        Assert.Equal(1, MenuItems());
+
+        Click(control, NativeMouseButtons.Left, row);
+        ApplicationCommandOpenPlugin editor;
+        lock (Headless.Commands)
+            editor = Headless.Commands.OfType<ApplicationCommandOpenPlugin>().Last(c => c.Parameters != null && c.Parameters.Values.OfType<SettingItemString>().Any());
+        editor.Parameters.Values.OfType<Action<object>>().Single()("support");
+
+        Assert.Equal(4, MenuItems());
+        Assert.Equal(1, column.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, row.X, model.PriceToPixel(column.Rectangle.Top, 100.5) + 3, 0)).Count());
+    }
 }

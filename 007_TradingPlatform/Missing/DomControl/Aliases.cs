@@ -33,3 +33,5 @@ global using RecentLastTradeSizeRenderer = TradingPlatform.PresentationLayer.Plu
 global using IClientColumn = 너.너냄;
 // The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s 냤냥 (cols20).
 global using ScalperLiquidityChangesRendererBase = 냤.냤냥;
+// The DOM's comment column is src/_'s price notes column 냤낝 (__.2.2.cs on __.3.2.cs's 냤낛) (cols20).
+global using OrderCommentRenderer = 냤.냤낝;

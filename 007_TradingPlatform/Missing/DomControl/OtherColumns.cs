@@ -1,5 +1,5 @@
 // DOM control (h/domcontrol): the DOM ladder's other columns, written from DOMControl's calls (absent from the
-// repository): price, order comments, recent trade sizes (from the model's recent-trades cache), cumulative book changes
+// repository): price, other accounts' order comments, recent trade sizes (from the model's recent-trades cache), cumulative book changes
 // (from its liquidity-changes cache) and the volume-analysis columns (trades per price since the column was
 // (re)calculated).
 using System;
@@ -105,13 +105,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         public override string GetCellText(ScalperDataItemBase item) => item != null && labels.TryGetValue(item.Price, out var text) ? text : null;
     }
 
-    /// <summary>The comments of the account's working orders on the symbol, at their prices.</summary>
-    public class OrderCommentRenderer : ScalperLabelRenderer
+    /// <summary>The comments of other accounts' orders on the symbol (the orders this ladder did not place), at their prices.</summary>
+    public class ExternalOrderCommentRenderer : ScalperLabelRenderer
     {
-        public OrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
+        public ExternalOrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
             : base(settings, dataModel, model, nativeControl) { }
-
-        protected virtual bool Includes(IOrder order) => order.Account == Level2Model.Account;
 
         protected override Dictionary<double, string> LoadLabels()
         {
@@ -119,19 +117,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
             if (symbol == null)
                 return null;
             return Core.Instance.GetOrdersAndLocalOrders()
-                .Where(o => symbol.IsSameAs(o.Symbol) && Includes(o) && !string.IsNullOrEmpty(o.Comment))
+                .Where(o => symbol.IsSameAs(o.Symbol) && o.Account != Level2Model.Account && !string.IsNullOrEmpty(o.Comment))
                 .GroupBy(o => symbol.RoundPriceToTickSize(double.IsNaN(o.Price) ? o.TriggerPrice : o.Price, DataModel?.CustomTickSize ?? double.NaN))
                 .ToDictionary(g => g.Key, g => string.Join("; ", g.Select(o => o.Comment)));
         }
-    }
-
-    /// <summary>The comments of other accounts' orders on the symbol (the orders this ladder did not place).</summary>
-    public class ExternalOrderCommentRenderer : OrderCommentRenderer
-    {
-        public ExternalOrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
-            : base(settings, dataModel, model, nativeControl) { }
-
-        protected override bool Includes(IOrder order) => order.Account != Level2Model.Account;
     }
 
     /// <summary>Traded volume per price from the model's recent-trades cache (since the last reset).</summary>

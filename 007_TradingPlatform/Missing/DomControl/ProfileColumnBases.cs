@@ -42,6 +42,12 @@ namespace 냤
 
         protected Level2ModelBase 낒날넎 => Level2Model;
 
+        /// <summary>The DOM model (price/pixel conversions, scroll pause).</summary>
+        protected DOMDataModelBase 낒냁낫 => DomModel;
+
+        /// <summary>The column's total can stand in its header.</summary>
+        public bool IsSupportedUseHeaderLikeTotal { get; set; } = true;
+
         /// <summary>The widest text the column drew (with its padding).</summary>
         public int 낒낻냲 { get; set; }
 
@@ -96,8 +102,11 @@ namespace 냤
         /// <summary>The items of the column's context menu.</summary>
         public virtual IEnumerable<NativeMenuItem> GetContextMenuItems() => null;
 
+        /// <summary>The column's menu (its context menu's items and those its subclasses add).</summary>
+        public virtual IEnumerable<NativeMenuItem> 냭() => GetContextMenuItems();
+
         public override IEnumerable<NativeMenuItem> GetMenuItems(NativeMouseEventArgs e)
-            => Visible && Rectangle.Contains(e.Location) ? GetContextMenuItems() : null;
+            => Visible && Rectangle.Contains(e.Location) ? 냭() : null;
 
         public override void FitContentWidth()
         {
@@ -187,5 +196,44 @@ namespace 너
     {
         낒냶냑,
         낒냶넅
+    }
+}
+
+namespace 난
+{
+    using System;
+    using System.Collections.Generic;
+    using TradingPlatform.BusinessLayer;
+    using TradingPlatform.PresentationLayer.Plugins;
+
+    /// <summary>
+    /// The price notes column's controller (written from 냤낛/냤낝, cols20): switched with the column's visibility, its
+    /// settings shown in the column's basic group and its menu items added to the column's menu. Its jobs are the notes'
+    /// import and export (src/_'s ScalperComment*Action), which stand on absent wrappers and are out: it offers none.
+    /// </summary>
+    internal abstract class 난넇 : ICustomizable, IDisposable
+    {
+        public bool Enabled { get; set; }
+
+        public virtual IList<SettingItem> Settings { get => new List<SettingItem>(); set { } }
+
+        /// <summary>The menu items the controller adds to the column's menu.</summary>
+        public virtual IEnumerable<NativeMenuItem> 낰() => Array.Empty<NativeMenuItem>();
+
+        public virtual void Dispose()
+        {
+        }
+    }
+}
+
+namespace 냣
+{
+    /// <summary>The notes column's controller over its per-symbol notes cache.</summary>
+    internal class 냣냇 : 난.난넇
+    {
+        /// <summary>Over the column's notes cache (what the import/export would read and fill).</summary>
+        public 냣냇(너.너냻 cache)
+        {
+        }
     }
 }

@@ -155,7 +155,8 @@ namespace 냤
                 }
 
                 // Rows without a note get no fill or text, only the optional hover outline.
-                var isExist = _commentLines != null && _commentLines.낿(price, true, out var line);
+                global::너.너냱 line = null;
+                var isExist = _commentLines != null && _commentLines.낿(price, true, out line);
                 if (isExist)
                 {
                     var backBrush = _commentBackBrush;

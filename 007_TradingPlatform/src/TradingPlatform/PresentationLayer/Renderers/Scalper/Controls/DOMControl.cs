@@ -152,6 +152,7 @@ public sealed class DOMControl :
                     renderer.RequestDataReset();
                 }
             }
+            scalperOrderCommentRenderer?.냣();
             if (positionInfoRenderer != null)
             {
                 positionInfoRenderer.Instrument = value;
@@ -1580,7 +1581,6 @@ public sealed class DOMControl :
 
         visabilityAbleRenderers.AddRange(new ScalperLabelRenderer[]
         {
-            scalperOrderCommentRenderer,
             externalOrderCommentRenderer1, externalOrderCommentRenderer2, externalOrderCommentRenderer3, externalOrderCommentRenderer4, externalOrderCommentRenderer5,
         });
 
