@@ -37,7 +37,7 @@ public class DomControlTestVendor : Vendor
     {
         lock (this.quotes)
             this.quotes[id] = (bid, ask);
-        this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.5, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk });
+        this.PushMessage(new MessageSymbol(id) { Name = id, QuotingCurrencyAssetID = "USD", TickSize = 0.5, LotSize = 1, LotStep = 1, MinLot = 1, MaxLot = 100, HistoryType = HistoryType.BidAsk });
         this.PushMessage(new Quote(id, bid, 1, ask, 1, DateTime.UtcNow));
     }
 
@@ -48,6 +48,12 @@ public class DomControlTestVendor : Vendor
         dom.Asks.AddRange(asks.Select((a, i) => new Level2Quote(QuotePriceType.Ask, id, "a" + i, a.Price, a.Size, DateTime.UtcNow)));
         this.PushMessage(dom);
     }
+
+    public void SendTrade(string id, double price, double size, AggressorFlag side)
+        => this.PushMessage(new Last(id, price, size, DateTime.UtcNow) { AggressorFlag = side });
+
+    public void SendPosition(string symbolId, string positionId, Side side, double quantity, double openPrice)
+        => this.PushMessage(new MessageOpenPosition(symbolId) { PositionId = positionId, AccountId = ACCOUNT_ID, Side = side, Quantity = quantity, OpenPrice = openPrice, OpenTime = DateTime.UtcNow });
 
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
     {
@@ -420,5 +426,213 @@ public class DomControlTests
         var order = byPrice[99d]!;
         var texts = (IEnumerable<object>)order.GetType().GetProperty("ToolInfoText", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(order)!;
         Assert.Equal("BUY-LIMIT 2", string.Join(" ", texts.Select(t => t.GetType().GetField("Text")?.GetValue(t) ?? t.GetType().GetProperty("Text")!.GetValue(t))));
+    }
+
+    // The DOM's book columns are src/_'s own (SizeColumn, the orders count 냤낹, the cumulative count 냤내): with no
+    // totals from the feed the size columns total the book's sides, the count column shows each level's orders (one quote
+    // each) and the bid cumulative count column the orders summed from the best bid down.
+    [Fact]
+    public void Dom_control_book_columns_total_the_sizes_and_count_the_orders_of_each_level()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMB" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+
+        var row = model.Items.ToDictionary(i => i.Price);
+        var column = (string name) => Field<ScalperColumnRendererBase>(control, name);
+        Assert.Equal((16d, 10d, 6d), (column("sizeRenderer").TotalValue, column("bidSizeRenderer").TotalValue, column("askSizeRenderer").TotalValue));
+        Assert.Equal(("1", "1", 4d), (column("countRenderer").GetCellText(row[99]), column("countRenderer").GetCellText(row[100]), column("countRenderer").TotalValue));
+        var cumulative = column("bidCummulativeCountRenderer");
+        Assert.Equal(("1", "2", null), (cumulative.GetCellText(row[99.5]), cumulative.GetCellText(row[99]), cumulative.GetCellText(row[100])));
+    }
+
+    // The DOM's book-changes columns are src/_'s own (냤냏 on ScalperRendererWithTradesProfile, fed by the model's
+    // liquidity changes): in the bid changes column, with its rise/fall colours set in its settings, a level whose size
+    // grew is written in the rise colour, one whose size then fell in the fall colour.
+    [Fact]
+    public void Dom_control_bid_book_changes_column_writes_a_grown_level_in_the_rise_colour_and_a_shrunk_one_in_the_fall_colour()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMQ" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowBidLiquidityChanges = true;
+        var column = Field<ScalperColumnRendererBase>(control, "bidLiquidityChangesRenderer");
+        var settings = column.Settings;
+        // the rise/fall text colours (their hidden key 남낳: a marker of its index)
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{qf#4828}").Value = new PairColor(Color.Green, Color.Red, null, null);
+        column.Settings = settings;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        Assert.True(SpinWait.SpinUntil(() =>
+        {
+            vendor.SendBook(id, [(99.5, 3), (99, 5)], [(100, 2), (100.5, 4)]);
+            lock (model.ObjectSynchronizer)
+                model.RecalculateItems();
+            return model.Items.Any(i => i.Price == 99 && i.Size == 5);
+        }, 60000));
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        var theme = Application.Instance.Themes.SelectedTheme;
+        // pixels of the row in the column where red (or green) stands out (the text is drawn smoothed over the row)
+        int Count(double price, Func<Color, int> channel)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X, column.Rectangle.Width).Sum(x => Enumerable.Range(top, model.Tick_HeightPixel)
+                .Select(y => bitmap.GetPixel(x, y)).Count(c => channel(c) - (c.R + c.G + c.B - channel(c)) / 2 > 60));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.Equal((true, 0), (Count(99, c => c.R) > 0, Count(99, c => c.G)));
+        Assert.Equal((true, 0), (Count(99.5, c => c.G) > 0, Count(99.5, c => c.R)));
+    }
+
+    // The DOM's P/L column is Plugins/Scalper's PnlColumn: with a long position of 2 lots opened at 99.5 on the account's
+    // one net position, each row shows the amount the position makes if closed at that price (in the symbol's quoting
+    // currency), the rows past the open price a profit and those below it a loss.
+    [Fact]
+    public void Dom_control_pnl_column_shows_the_positions_result_at_each_price()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMN" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        vendor.SendPosition(id, "P" + id, Side.Buy, 2, 99.5);
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == symbol), 60000));
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        control.ShowProfitLoss = true;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        var column = Field<ScalperColumnRendererBase>(control, "profitLossRenderer");
+        var settings = column.Settings;
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{LocalStrings.InProfitSetting}").Value = new PairColor(Color.Black, Color.Green, null, null);
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{LocalStrings.InLossSetting}").Value = new PairColor(Color.Black, Color.Red, null, null);
+        settings.OfType<SettingItemColor>().Single(i => i.Name == "{LocalStrings.OutProfitSetting}").Value = Color.Green;
+        settings.OfType<SettingItemColor>().Single(i => i.Name == "{LocalStrings.OutLossSetting}").Value = Color.Red;
+        column.Settings = settings;
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        // pixels of the row in the column where red (or green) stands out
+        int Count(double price, Func<Color, int> channel)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X, column.Rectangle.Width).Sum(x => Enumerable.Range(top, model.Tick_HeightPixel)
+                .Select(y => bitmap.GetPixel(x, y)).Count(c => channel(c) - (c.R + c.G + c.B - channel(c)) / 2 > 60));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.Equal((true, 0), (Count(100.5, c => c.G) > 0, Count(100.5, c => c.R)));
+        Assert.Equal((true, 0), (Count(99, c => c.R) > 0, Count(99, c => c.G)));
+    }
+
+    // The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn: after the price
+    // traded up, the last price's row is filled with the column's buy colour (set in its settings) and no other row is.
+    [Fact]
+    public void Dom_control_recent_last_trade_size_column_marks_the_last_price_in_the_buy_colour_after_a_rise()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMT" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowRecentLastTradeSize = true;
+        var column = Field<ScalperColumnRendererBase>(control, "recentLastTradeSizeRenderer");
+        var settings = column.Settings;
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{InternalSettingNames.ScalperBuyBuy}").Value = new PairColor(Color.Black, Color.Green, null, null);
+        column.Settings = settings;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        vendor.SendTrade(id, 100, 2, AggressorFlag.Buy);
+        vendor.SendTrade(id, 100.5, 3, AggressorFlag.Buy);
+        Assert.True(SpinWait.SpinUntil(() =>
+        {
+            lock (model.ObjectSynchronizer)
+                model.RecalculateItems();
+            return model.Items.Any(i => i.Price == 100.5 && i.AdditionalType.HasFlag(ScalperDataItemAdditionalType.Last));
+        }, 60000));
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        // pixels of the row in the column where green stands out
+        int Green(double price)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X, column.Rectangle.Width).Sum(x => Enumerable.Range(top, model.Tick_HeightPixel)
+                .Select(y => bitmap.GetPixel(x, y)).Count(c => c.G - (c.R + c.B) / 2 > 60));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.Equal((true, 0), (Green(100.5) > 0, Green(100)));
+    }
+
+    // The DOM's comment column is src/_'s price notes column (냤낝): a click on a row asks the host to open the note
+    // editor over it (an open-plugin command carrying the note and a callback); the text entered there becomes the row's
+    // note, which the row's menu then offers to edit or remove (besides clearing all notes).
+    [Fact]
+    public void Dom_control_notes_column_keeps_the_note_entered_for_a_row()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMO" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowComments = true;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        var column = Field<ScalperColumnRendererBase>(control, "scalperOrderCommentRenderer");
+        var row = new Point(column.Rectangle.X + 3, model.PriceToPixel(column.Rectangle.Top, 99) + 3);
+        int MenuItems() => column.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, row.X, row.Y, 0)).Count();
+        Assert.Equal(1, MenuItems());
+
+        Click(control, NativeMouseButtons.Left, row);
+        ApplicationCommandOpenPlugin editor;
+        lock (Headless.Commands)
+            editor = Headless.Commands.OfType<ApplicationCommandOpenPlugin>().Last(c => c.Parameters != null && c.Parameters.Values.OfType<SettingItemString>().Any());
+        editor.Parameters.Values.OfType<Action<object>>().Single()("support");
+
+        Assert.Equal(4, MenuItems());
+        Assert.Equal(1, column.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, row.X, model.PriceToPixel(column.Rectangle.Top, 100.5) + 3, 0)).Count());
     }
 }

@@ -13,3 +13,25 @@ global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
 global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;
 // The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings (dom20).
 global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;
+// The book columns' side, order-type provider and owner are the src/_ columns' hidden 너낦, 너낡 (cols20).
+global using Quantity = 너.너낦;
+global using IShowSpread = 너.너낡;
+// The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, 냤낹 and 냤내 (cols20).
+global using SizeRenderer = 냤.SizeColumn;
+global using CountRenderer = 냤.냤낹;
+global using CumulativeCountRenderer = 냤.냤내;
+global using IScalperCacheClientRenderer = 너.너냄;
+// The DOM's book changes and their numbers columns are src/_'s 냤냏 and 냤넂 (______.cs, ______.2.cs) (cols20).
+global using ScalperLiquidityChangesRenderer = 냤.냤냏;
+global using ScalperLiquidityChangesNumbersRenderer = 냤.냤넂;
+// The DOM's P/L column is Plugins/Scalper's PnlColumn; its cell style is src/_'s row style 너낽 of kind 너냵 (cols20).
+global using ProfitLossRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.PnlColumn;
+global using CellStyle = 너.너낽;
+global using CellStyleType = 너.너냵;
+// The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn, a cache client (cols20).
+global using RecentLastTradeSizeRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.Columns.RecentLastTradeSizeColumn;
+global using IClientColumn = 너.너냄;
+// The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s 냤냥 (cols20).
+global using ScalperLiquidityChangesRendererBase = 냤.냤냥;
+// The DOM's comment column is src/_'s price notes column 냤낝 (__.2.2.cs on __.3.2.cs's 냤낛) (cols20).
+global using OrderCommentRenderer = 냤.냤낝;

@@ -1,5 +1,7 @@
 // DOM control (h/domcontrol): what DOMControl asks of the model's caches (Missing/Scalper) and of ScalperStrings
-// (Missing/Ladder): resets by side and whether a shown column feeds on them.
+// (Missing/Ladder): resets by side. (Whether a shown column feeds on them is the calculators' own HasActiveClients: cols20
+// dropped the written one that hid it, so the caches never heard of it.)
+using System.Collections.Generic;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationChangesRenderers;
 
@@ -7,13 +9,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 {
     internal partial class RecentCumulativeLevelsCache
     {
-        /// <summary>A shown column reads the cache (the control sets it when columns are shown or hidden).</summary>
-        public bool HasActiveClients { get; set; }
+        /// <summary>The volumes traded at a price (the last-trade columns' name).</summary>
+        public bool TryGetValue(double price, out 너.너냿 level) => this.낿(price, out level);
     }
 
-    internal partial class LiquidityChangesCache
+    /// <summary>The book-changes columns' provider (난냊): a price's level and all levels.</summary>
+    internal partial class LiquidityChangesCache : 난.난냊
     {
-        public bool HasActiveClients { get; set; }
+        bool 난.난냊.낿(double price, out 너.너냩 level) => TryGetLevel(price, out level);
+
+        IEnumerable<너.너냩> 난.난냊.냬() => GetLevels();
 
         /// <summary>Drops the changes counted for the side(s) of the cumulative, number and change columns.</summary>
         public void ResetCache(bool cumulative, bool numbers, bool liquidityChanges, ScalperLiquidityChangesDataType type)

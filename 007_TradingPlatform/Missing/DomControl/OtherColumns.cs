@@ -1,6 +1,6 @@
 // DOM control (h/domcontrol): the DOM ladder's other columns, written from DOMControl's calls (absent from the
-// repository): price, order comments, recent trade sizes (from the model's recent-trades cache), book changes (from its
-// liquidity-changes cache), P/L at each price and the volume-analysis columns (trades per price since the column was
+// repository): price, other accounts' order comments, recent trade sizes (from the model's recent-trades cache), cumulative book changes
+// (from its liquidity-changes cache) and the volume-analysis columns (trades per price since the column was
 // (re)calculated).
 using System;
 using System.Collections.Concurrent;
@@ -105,13 +105,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         public override string GetCellText(ScalperDataItemBase item) => item != null && labels.TryGetValue(item.Price, out var text) ? text : null;
     }
 
-    /// <summary>The comments of the account's working orders on the symbol, at their prices.</summary>
-    public class OrderCommentRenderer : ScalperLabelRenderer
+    /// <summary>The comments of other accounts' orders on the symbol (the orders this ladder did not place), at their prices.</summary>
+    public class ExternalOrderCommentRenderer : ScalperLabelRenderer
     {
-        public OrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
+        public ExternalOrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
             : base(settings, dataModel, model, nativeControl) { }
-
-        protected virtual bool Includes(IOrder order) => order.Account == Level2Model.Account;
 
         protected override Dictionary<double, string> LoadLabels()
         {
@@ -119,19 +117,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
             if (symbol == null)
                 return null;
             return Core.Instance.GetOrdersAndLocalOrders()
-                .Where(o => symbol.IsSameAs(o.Symbol) && Includes(o) && !string.IsNullOrEmpty(o.Comment))
+                .Where(o => symbol.IsSameAs(o.Symbol) && o.Account != Level2Model.Account && !string.IsNullOrEmpty(o.Comment))
                 .GroupBy(o => symbol.RoundPriceToTickSize(double.IsNaN(o.Price) ? o.TriggerPrice : o.Price, DataModel?.CustomTickSize ?? double.NaN))
                 .ToDictionary(g => g.Key, g => string.Join("; ", g.Select(o => o.Comment)));
         }
-    }
-
-    /// <summary>The comments of other accounts' orders on the symbol (the orders this ladder did not place).</summary>
-    public class ExternalOrderCommentRenderer : OrderCommentRenderer
-    {
-        public ExternalOrderCommentRenderer(ScalperGeneralSettings settings, DOMDataModelBase dataModel, Level2ModelBase model, IRenderingNativeControl nativeControl)
-            : base(settings, dataModel, model, nativeControl) { }
-
-        protected override bool Includes(IOrder order) => order.Account != Level2Model.Account;
     }
 
     /// <summary>Traded volume per price from the model's recent-trades cache (since the last reset).</summary>
@@ -202,134 +191,30 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         protected override double Select((double Buy, double Sell) level) => level.Buy;
     }
 
-    /// <summary>All volume traded per price.</summary>
-    public class RecentLastTradeSizeRenderer : ScalperColumnRenderer, IScalperCacheClientRenderer
+    /// <summary>The cumulative book changes: the sum of a price's size changes since the values were last reset (the
+    /// liquidity changes' cumulative values), per side, on src/_'s book-changes base (no repository twin; cols20).</summary>
+    internal class ScalperLiquidityCumulativeChangesRenderer : 냤.냤냥
     {
-        /// <summary>The column was reset or shown/hidden (the control re-checks the cache's clients).</summary>
-        public event Action ResetEvent;
-
-        public bool IsActiveCacheClient => Visible;
-
-        public override bool Visible
+        public ScalperLiquidityCumulativeChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl)
         {
-            get => base.Visible;
-            set
-            {
-                base.Visible = value;
-                ResetEvent?.Invoke();
-            }
+            AllowPositiveNegativeColors = true;
         }
 
-        public RecentLastTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        public override string ColumnId => nameof(ScalperLiquidityCumulativeChangesRenderer) + DataType;
+
+        /// <summary>A rise is written in the rise colours, a fall in the fall colours, no change in the row's text colour.</summary>
+        protected override (double bidSize, Brush BidBrush, Brush BidBackgoundBrush, double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.너냩 item, int index)
         {
-            ContentAligment = NativeAlignment.Right;
+            var text = 넌(index);
+            return (item.Bid.Cumulative, item.Bid.Cumulative == 0 ? text : item.Bid.Cumulative > 0 ? 낒냩넆 : 낒냩냺, item.Bid.Cumulative > 0 ? 낒냩냈 : 낒냩냫,
+                item.Ask.Cumulative, item.Ask.Cumulative == 0 ? text : item.Ask.Cumulative > 0 ? 낒냩넆 : 낒냩냺, item.Ask.Cumulative > 0 ? 낒냩냈 : 낒냩냫);
         }
 
-        public override string GetCellText(ScalperDataItemBase item)
-            => item != null && DomModel?.RecentCumulativeLevelsCache != null && DomModel.RecentCumulativeLevelsCache.TryGetLevel(item.Price, out var level) && level.Buy + level.Sell > 0
-                ? FormatQuantity(level.Buy + level.Sell) : null;
-    }
-
-    /// <summary>Book changes per price (size added and taken since the cache was reset), for the bid, ask or both sides.</summary>
-    internal abstract class ScalperLiquidityChangesRendererBase : ScalperColumnRenderer, IScalperCacheClientRenderer
-    {
-        protected readonly LiquidityChangesCache Cache;
-        private Action providerReset;
-
-        public ScalperLiquidityChangesDataType DataType { get; set; }
-
-        public bool IsActiveCacheClient => Visible;
-
-        protected ScalperLiquidityChangesRendererBase(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        /// <summary>The side's greatest and least absolute sum (its histogram's scale); (0, 0) without levels.</summary>
+        protected override (double min, double max) 낿(ScalperLiquidityChangesDataType dataType)
         {
-            Cache = cache;
-        }
-
-        public void SubscribeProviderReset(Action handler) => providerReset += handler;
-
-        protected (double Added, double Removed) ChangeAt(double price)
-        {
-            (double Added, double Removed) total = (0, 0);
-            if (DataType != ScalperLiquidityChangesDataType.Ask && Cache.TryGetChange(ScalperDataItemType.Bid, price, out var bid))
-                total = (total.Added + bid.Added, total.Removed + bid.Removed);
-            if (DataType != ScalperLiquidityChangesDataType.Bid && Cache.TryGetChange(ScalperDataItemType.Ask, price, out var ask))
-                total = (total.Added + ask.Added, total.Removed + ask.Removed);
-            return total;
-        }
-
-        public override IEnumerable<NativeMenuItem> GetMenuItems(NativeMouseEventArgs e)
-            => Rectangle.Contains(e.Location) ? new[] { new NativeMenuItem { Text = loc._(nameof(SubscribeProviderReset)), Action = _ => providerReset?.Invoke() } } : null;
-    }
-
-    /// <summary>The net change of the book's size at each price (added less taken).</summary>
-    internal class ScalperLiquidityChangesRenderer : ScalperLiquidityChangesRendererBase
-    {
-        public ScalperLiquidityChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            if (item == null)
-                return null;
-            var change = ChangeAt(item.Price);
-            var net = change.Added - change.Removed;
-            return net == 0 ? null : (net > 0 ? "+" : "-") + FormatQuantity(Math.Abs(net));
-        }
-    }
-
-    /// <summary>The size added and taken at each price, side by side.</summary>
-    internal class ScalperLiquidityChangesNumbersRenderer : ScalperLiquidityChangesRendererBase
-    {
-        public ScalperLiquidityChangesNumbersRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            if (item == null)
-                return null;
-            var change = ChangeAt(item.Price);
-            return change.Added == 0 && change.Removed == 0 ? null : $"+{FormatQuantity(change.Added)} -{FormatQuantity(change.Removed)}";
-        }
-    }
-
-    /// <summary>The net book change summed from the best price out to each row of the side.</summary>
-    internal class ScalperLiquidityCumulativeChangesRenderer : ScalperLiquidityChangesRendererBase
-    {
-        public ScalperLiquidityCumulativeChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl) { }
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            var items = Level2Model?.Items?.ToArray();
-            if (item == null || items == null)
-                return null;
-            var sameSide = items.Where(i => i != null && i.Type == item.Type && i.Type != ScalperDataItemType.Spread);
-            var fromBest = item.Type == ScalperDataItemType.Ask ? sameSide.Where(i => i.Price <= item.Price) : sameSide.Where(i => i.Price >= item.Price);
-            var sum = fromBest.Sum(i => { var c = ChangeAt(i.Price); return c.Added - c.Removed; });
-            return sum == 0 ? null : (sum > 0 ? "+" : "-") + FormatQuantity(Math.Abs(sum));
-        }
-    }
-
-    /// <summary>The account's open P/L on the symbol if the price went to each row.</summary>
-    public class ProfitLossRenderer : ScalperColumnRenderer
-    {
-        public Symbol CurrentSymbol { get; set; }
-
-        public Account CurrentAccount { get; set; }
-
-        public ProfitLossRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
-        {
-            ContentAligment = NativeAlignment.Right;
-        }
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            var symbol = CurrentSymbol ?? Level2Model?.Symbol;
-            var account = CurrentAccount ?? Level2Model?.Account;
-            if (item == null || symbol == null || account == null)
-                return null;
-            var positions = Core.Instance.Positions.Where(p => p.Account == account && symbol.IsSameAs(p.Symbol)).ToArray();
-            if (positions.Length == 0)
-                return null;
-            var pnl = positions.Sum(p => (item.Price - p.OpenPrice) * p.Quantity * (p.Side == Side.Buy ? 1 : -1) * (double.IsNaN(symbol.LotSize) || symbol.LotSize == 0 ? 1 : symbol.LotSize));
-            return symbol.FormatPrice(pnl);
+            var values = 낒냩냍.냬().Select(l => Math.Abs((dataType == ScalperLiquidityChangesDataType.Ask ? l.Ask : l.Bid).Cumulative)).DefaultIfEmpty(0).ToArray();
+            return (values.Max(), values.Min());
         }
     }
 

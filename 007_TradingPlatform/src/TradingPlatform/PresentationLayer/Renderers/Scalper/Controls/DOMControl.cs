@@ -24,6 +24,7 @@ using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
 public sealed class DOMControl :
     ScalperControlBase,
     IShowInSpread,
+    너.너낵,
     IShowSpread,
     IAutoSizeColumnsControl,
     ICollapsedSpreadControl,
@@ -151,6 +152,7 @@ public sealed class DOMControl :
                     renderer.RequestDataReset();
                 }
             }
+            scalperOrderCommentRenderer?.냣();
             if (positionInfoRenderer != null)
             {
                 positionInfoRenderer.Instrument = value;
@@ -1552,7 +1554,7 @@ public sealed class DOMControl :
 
         priceRenderer.PriceUpdated += ResetScale;
         priceRenderer.PriceTicked += RecentCumulativeSizeVisabilityChanged;
-        recentLastTradeSizeRenderer.ResetEvent += RecentCumulativeSizeVisabilityChanged;
+        recentLastTradeSizeRenderer.OnVisibleChanged += RecentCumulativeSizeVisabilityChanged;
 
         // This array order defines the default DisplayOrder of each column, counting up from 0.
         // Changing it changes the default layout and the saved order of new panels.
@@ -1579,7 +1581,6 @@ public sealed class DOMControl :
 
         visabilityAbleRenderers.AddRange(new ScalperLabelRenderer[]
         {
-            scalperOrderCommentRenderer,
             externalOrderCommentRenderer1, externalOrderCommentRenderer2, externalOrderCommentRenderer3, externalOrderCommentRenderer4, externalOrderCommentRenderer5,
         });
 
@@ -1778,7 +1779,7 @@ public sealed class DOMControl :
 
         if (recentLastTradeSizeRenderer != null)
         {
-            recentLastTradeSizeRenderer.ResetEvent -= RecentCumulativeSizeVisabilityChanged;
+            recentLastTradeSizeRenderer.OnVisibleChanged -= RecentCumulativeSizeVisabilityChanged;
         }
 
         positionInfoRenderer?.Dispose();
