@@ -1,5 +1,7 @@
 // The few names the part's derivative order models and spot order update name and the part does not hold, written
 // from their callers: the contract a place request is for, the number and time conversions, the stream update base.
+// The spot balance entry's type (낰냓.Type) is the part's HuobiBalanceType under its hidden name.
+global using 낰낞 = HuobiGlobalFullVendor.API.HuobiBalanceType;
 using System.Globalization;
 using HuobiGlobalFullVendor.API;
 using Newtonsoft.Json;

@@ -131,17 +131,16 @@ namespace HuobiGlobalFullVendor
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
         {
             var balances = new Dictionary<string, MessageCryptoAssetBalances>();
-            var json = trading.SendSigned(HttpMethod.Get, $"v1/account/accounts/{AccountId}/balance", null, null, token);
-            foreach (var item in json["data"]?["list"] ?? new JArray())
+            var account = trading.SendSigned(HttpMethod.Get, $"v1/account/accounts/{AccountId}/balance", null, null, token)["data"]?.ToObject<낣.낣낦>();
+            foreach (var item in account?.List ?? Array.Empty<낰.낰냓>())
             {
-                var asset = ((string)item["currency"]).ToUpperInvariant();
+                var asset = item.Currency.ToUpperInvariant();
                 if (!balances.TryGetValue(asset, out var balance))
                     balances[asset] = balance = new MessageCryptoAssetBalances { AccountId = AccountId, AssetId = asset };
-                var amount = double.Parse((string)item["balance"], CultureInfo.InvariantCulture);
-                if ((string)item["type"] == "frozen")
-                    balance.ReservedBalance += amount;
+                if (item.Type == HuobiBalanceType.Frozen)
+                    balance.ReservedBalance += item.Balance;
                 else
-                    balance.AvailableBalance += amount;
+                    balance.AvailableBalance += item.Balance;
                 balance.TotalBalance = balance.AvailableBalance + balance.ReservedBalance;
                 balance.Equity = balance.TotalBalance;
             }
