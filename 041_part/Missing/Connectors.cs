@@ -293,26 +293,29 @@ namespace HuobiGlobalFullVendor
     {
         protected HuobiDerivativeConnector(HuobiConnectionBase connection) : base(connection) { }
 
-        protected abstract string SettleAsset(JToken item);
+        /// <summary>A contract of the market's list, read into the part's model of that market's contracts.</summary>
+        protected abstract HuobiGlobalDirectionSymbol ReadContract(JToken item);
+
+        protected abstract string SettleAsset(HuobiGlobalDirectionSymbol contract);
 
         protected override IEnumerable<HuobiInstrument> LoadInstruments(CancellationToken token)
         {
             foreach (var item in Connection.Get(Connection.SymbolsPath, null, token)["data"] ?? new JArray())
             {
-                if ((int?)item["contract_status"] is int status && status != 1)
+                var contract = ReadContract(item);
+                if (contract.ContractStatus != HuobiGlobalFutureContractStatus.Listing)
                     continue;
-                var delivery = (string)item["delivery_date"];
                 yield return new HuobiInstrument
                 {
-                    Id = (string)item["contract_code"],
-                    BaseAsset = ((string)item["symbol"]).ToUpperInvariant(),
-                    QuoteAsset = SettleAsset(item),
-                    TickSize = (double)item["price_tick"],
-                    ContractSize = (double)item["contract_size"],
+                    Id = contract.HuobiSymbolId,
+                    BaseAsset = contract.BaseCurrency.ToUpperInvariant(),
+                    QuoteAsset = SettleAsset(contract),
+                    TickSize = contract.PriceTick,
+                    ContractSize = contract.ContractSize,
                     LotStep = 1,
                     MinLot = 1,
-                    Expiration = string.IsNullOrEmpty(delivery) ? default : DateTime.SpecifyKind(DateTime.ParseExact(delivery, "yyyyMMdd", null), DateTimeKind.Utc),
-                    SymbolType = string.IsNullOrEmpty(delivery) ? SymbolType.Swap : SymbolType.Futures
+                    Expiration = contract.DelivetyTimeUTC,
+                    SymbolType = contract.DeliveryTime.HasValue ? SymbolType.Futures : SymbolType.Swap
                 };
             }
         }
@@ -343,23 +346,29 @@ namespace HuobiGlobalFullVendor
     {
         public HuobiFuturesConnector(HuobiApifConnection connection) : base(connection) { }
 
+        protected override HuobiGlobalDirectionSymbol ReadContract(JToken item) => item.ToObject<HuobiGlobalDirectionFutureSymbol>();
+
         /// <summary>Coin-margined futures settle in their own coin.</summary>
-        protected override string SettleAsset(JToken item) => ((string)item["symbol"]).ToUpperInvariant();
+        protected override string SettleAsset(HuobiGlobalDirectionSymbol contract) => contract.BaseCurrency.ToUpperInvariant();
     }
 
     internal class HuobiSwapConnector : HuobiDerivativeConnector
     {
         public HuobiSwapConnector(HuobiApisConnection connection) : base(connection) { }
 
-        /// <summary>Linear swaps settle in their trade partition (USDT).</summary>
-        protected override string SettleAsset(JToken item) => ((string)item["trade_partition"] ?? "USDT").ToUpperInvariant();
+        protected override HuobiGlobalDirectionSymbol ReadContract(JToken item) => item.ToObject<Protocol.REST.HuobiSwapSymbol>();
+
+        /// <summary>Linear swaps settle in USDT, their model's quote.</summary>
+        protected override string SettleAsset(HuobiGlobalDirectionSymbol contract) => contract.QuoteCurrency;
     }
 
     internal class HuobiSwapReverseConnector : HuobiDerivativeConnector
     {
         public HuobiSwapReverseConnector(HuobiApiiConnection connection) : base(connection) { }
 
+        protected override HuobiGlobalDirectionSymbol ReadContract(JToken item) => item.ToObject<HuobiSwapSymbol>();
+
         /// <summary>Inverse swaps settle in their own coin.</summary>
-        protected override string SettleAsset(JToken item) => ((string)item["symbol"]).ToUpperInvariant();
+        protected override string SettleAsset(HuobiGlobalDirectionSymbol contract) => contract.BaseCurrency.ToUpperInvariant();
     }
 }

@@ -2,6 +2,12 @@
 // from their callers: the contract a place request is for, the number and time conversions, the stream update base.
 // The spot balance entry's type (낰냓.Type) is the part's HuobiBalanceType under its hidden name.
 global using 낰낞 = HuobiGlobalFullVendor.API.HuobiBalanceType;
+// The contract models' base (HuobiGlobalSymbol) is the part's REST symbol HuobiSymbol, which has their members; the
+// linear swap's base (HuobiContractSymbol) is the part's contract model HuobiGlobalDirectionSymbol; the leverage
+// selector's linear swap (HuobiSwapUsdtSymbol) is the part's linear swap model.
+global using HuobiGlobalSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSymbol;
+global using HuobiContractSymbol = HuobiGlobalFullVendor.API.HuobiGlobalDirectionSymbol;
+global using HuobiSwapUsdtSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSwapSymbol;
 using System.Globalization;
 using HuobiGlobalFullVendor.API;
 using Newtonsoft.Json;
@@ -117,12 +123,57 @@ namespace HuobiGlobalFullVendor.API
         int[] AvailableLeverageRates { get; }
     }
 
-    /// <summary>A linear swap's leverage in both margin modes: isolated (the base's) and cross.</summary>
-    internal class HuobiSwapUsdtSymbol : HuobiGlobalDirectionMode
+    /// <summary>
+    /// The kind of a contract model: the contract models (HuobiGlobalSymbol.cs) and the REST symbol models
+    /// (Protocol/REST) name their kinds under these names.
+    /// </summary>
+    internal enum HuobiGlobalSymbolType
     {
-        public int LeverageRate { get; set; }
-        public int[] AvailableLeverageRates { get; set; }
-        public int CrossLeverageRate { get; set; }
-        public int[] AvailableCrossLeverageRates { get; set; }
+        Spot,
+        Derivative,
+        Swap,
+        Futures,
+        CoinSwapContractSymbol,
+        UsdtSwapContractSymbol,
+        UsdtFuturesSymbol
+    }
+
+    /// <summary>What the contract models implement; nothing reads them through it.</summary>
+    internal interface IHuobiGlobalSymbol
+    {
+    }
+}
+
+namespace HuobiGlobalFullVendor.Protocol.REST
+{
+    /// <summary>The REST symbol models' root; nothing reads them through it.</summary>
+    internal abstract class HuobiBaseSymbol
+    {
+    }
+
+    /// <summary>What the linear swap model implements; nothing reads it through it.</summary>
+    internal interface IHuobiSwapSymbol
+    {
+    }
+}
+
+namespace HuobiGlobalFullVendor.Misc
+{
+    /// <summary>The symbol names' parts the REST symbol model joins: hidden strings (absent), markers of their names.</summary>
+    internal static class Vars
+    {
+        internal static class Prefixes
+        {
+            internal static string _USDT() => "{_USDT}";
+            internal static string _CoinSwap() => "{_CoinSwap}";
+            internal static string _Swap() => "{_Swap}";
+            internal static string _Futures() => "{_Futures}";
+            internal static string _UnderScore() => "{_UnderScore}";
+        }
+
+        internal static class CurrencyPair
+        {
+            internal static string Divider => "{Divider}";
+        }
     }
 }

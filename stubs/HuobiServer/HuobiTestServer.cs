@@ -80,7 +80,7 @@ public sealed partial class HuobiTestServer : LocalServer
             });
     }
 
-    /// <summary>A contract of a market ("futures", "linear", "inverse"); futures have a delivery date (yyyyMMdd).</summary>
+    /// <summary>A contract of a market ("futures", "linear", "inverse"); futures have a delivery date (yyyyMMdd) and time.</summary>
     public void AddContract(string market, string symbol, string contractCode, double contractSize, double priceTick, string deliveryDate = null, string tradePartition = null)
     {
         var item = new JsonObject
@@ -89,7 +89,12 @@ public sealed partial class HuobiTestServer : LocalServer
             ["contract_status"] = 1
         };
         if (deliveryDate != null)
+        {
             item["delivery_date"] = deliveryDate;
+            // The delivery moment as the exchange sends it: Unix milliseconds as text, the date's 08:00 UTC.
+            item["delivery_time"] = new DateTimeOffset(DateTime.ParseExact(deliveryDate, "yyyyMMdd", CultureInfo.InvariantCulture).AddHours(8), TimeSpan.Zero)
+                .ToUnixTimeMilliseconds().ToString(CultureInfo.InvariantCulture);
+        }
         if (tradePartition != null)
             item["trade_partition"] = tradePartition;
         lock (sync)

@@ -35,7 +35,7 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
             Assert.Equal(SymbolType.Crypto, symbols["btcusdt"].SymbolType);
             Assert.Equal(0.01, symbols["btcusdt"].TickSize, 10);
             Assert.Equal(SymbolType.Futures, symbols["BTC240628"].SymbolType);
-            Assert.Equal(new DateTime(2024, 6, 28), symbols["BTC240628"].ExpirationDate);
+            Assert.Equal(new DateTime(2024, 6, 28, 8, 0, 0), symbols["BTC240628"].ExpirationDate);
             Assert.Equal("USDT", symbols["BTC-USDT"].QuotingCurrencyAssetID);
             Assert.Equal("BTC", symbols["BTC-USD"].QuotingCurrencyAssetID);
             Assert.Equal(new[] { "BTC", "USDT" }, vendor.GetAssets(CancellationToken.None).Select(a => a.Id).OrderBy(a => a));
