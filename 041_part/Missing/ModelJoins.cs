@@ -8,6 +8,8 @@ global using 낰낞 = HuobiGlobalFullVendor.API.HuobiBalanceType;
 global using HuobiGlobalSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSymbol;
 global using HuobiContractSymbol = HuobiGlobalFullVendor.API.HuobiGlobalDirectionSymbol;
 global using HuobiSwapUsdtSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSwapSymbol;
+// The spot place request's stop operator ("gte"/"lte") is the part's HuobiTriggerCondition.
+global using HuobiStopOperator = HuobiGlobalFullVendor.API.HuobiTriggerCondition;
 using System.Globalization;
 using HuobiGlobalFullVendor.API;
 using Newtonsoft.Json;
@@ -154,6 +156,40 @@ namespace HuobiGlobalFullVendor.Protocol.REST
     /// <summary>What the linear swap model implements; nothing reads it through it.</summary>
     internal interface IHuobiSwapSymbol
     {
+    }
+}
+
+namespace HuobiGlobalFullVendor.Protocol.REST
+{
+    /// <summary>The spot symbol's fee (set after parsing by the left-out spot vendor); nothing reads it here.</summary>
+    internal class HuobiFee
+    {
+    }
+}
+
+namespace HuobiGlobalFullVendor.Models
+{
+    /// <summary>The REST reply envelope's root and the socket requests' root (Models/Scriptnm_4.cs); nothing reads them through it.</summary>
+    internal abstract class HuobiResponseBase
+    {
+    }
+
+    internal abstract class HuobiSocketRequest
+    {
+    }
+}
+
+// The namespace the spot symbol model imports; nothing of it is used.
+namespace Utils
+{
+}
+
+namespace HuobiGlobalFullVendor.API
+{
+    internal static class HuobiExtensions
+    {
+        /// <summary>A number as the spot place request sends it (text, invariant, in full).</summary>
+        internal static string ToHuobiString(double value) => FormatHelper.FormatNumber(value);
     }
 }
 

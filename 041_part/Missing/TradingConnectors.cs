@@ -8,6 +8,8 @@
 using System.Globalization;
 using System.Net.Http;
 using HuobiGlobalFullVendor.API;
+using HuobiGlobalFullVendor.Models;
+using HuobiGlobalFullVendor.Protocol.REST;
 using HuobiGlobalVendor.SignGeneration;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -151,38 +153,32 @@ namespace HuobiGlobalFullVendor
         public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
         {
             new LimitOrderType(TimeInForce.GTC),
-            new MarketOrderType(TimeInForce.IOC)
+            new MarketOrderType(TimeInForce.GTC)
         };
 
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
         {
             var query = new HuobiGlobalParametersCollection().AddParam("account-id", AccountId);
             var json = trading.SendSigned(HttpMethod.Get, "v1/order/openOrders", query, null, token);
-            return (json["data"] ?? new JArray()).Select(CreateOrder).Where(o => o != null).ToList();
+            return (json["data"]?.ToObject<HuobiOrder[]>() ?? Array.Empty<HuobiOrder>()).Select(CreateOrder).ToList();
         }
 
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
         {
             var id = Interlocked.Increment(ref requestId);
-            var isBuy = parameters.Side == Side.Buy;
-            HuobiSpotOrderType type;
+            // The part's place request: its factories give the wire type of the side and time in force (a limit GTC
+            // is "buy-limit", a market GTC "buy-market"); one they don't map is refused.
+            var symbol = new HuobiSpotSymbol { SymbolId = parameters.SymbolId };
+            HuobiPlaceOrderRequest body;
             if (parameters.OrderTypeId == OrderType.Limit)
-                type = isBuy ? HuobiSpotOrderType.BuyLimit : HuobiSpotOrderType.SellLimit;
+                body = HuobiPlaceOrderRequest.CreateLimitOrder(symbol, AccountId, parameters.Price, parameters.Quantity, parameters.Side, parameters.TimeInForce);
             else if (parameters.OrderTypeId == OrderType.Market)
-                type = isBuy ? HuobiSpotOrderType.BuyMarket : HuobiSpotOrderType.SellMarket;
+                body = HuobiPlaceOrderRequest.CreateMarketOrder(symbol, AccountId, parameters.Quantity, parameters.Side, parameters.TimeInForce);
             else
                 return TradingOperationResult.CreateError(id, loc._("Order type is not supported"));
-
-            var body = new Dictionary<string, string>
-            {
-                ["account-id"] = AccountId,
-                ["symbol"] = parameters.SymbolId,
-                ["type"] = JsonConvert.SerializeObject(type).Trim('"'),
-                ["amount"] = parameters.Quantity.ToString(CultureInfo.InvariantCulture),
-                ["source"] = "spot-api"
-            };
-            if (parameters.OrderTypeId == OrderType.Limit)
-                body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
+            if (!body.Type.HasValue)
+                return TradingOperationResult.CreateError(id, loc._("Order type is not supported") + ": " + parameters.TimeInForce);
+            body.Source = "spot-api";
             try
             {
                 var orderId = (string)trading.SendSigned(HttpMethod.Post, "v1/order/orders/place", null, body, parameters.CancellationToken)["data"];
@@ -269,10 +265,10 @@ namespace HuobiGlobalFullVendor
                     .AddParam("states", "filled,partial-canceled,canceled")
                     .AddParam("start-time", new DateTimeOffset(parameters.From).ToUnixTimeMilliseconds().ToString())
                     .AddParam("end-time", new DateTimeOffset(parameters.To).ToUnixTimeMilliseconds().ToString());
-                foreach (var item in trading.SendSigned(HttpMethod.Get, "v1/order/orders", query, null, parameters.CancellationToken)["data"] ?? new JArray())
+                foreach (var item in trading.SendSigned(HttpMethod.Get, "v1/order/orders", query, null, parameters.CancellationToken)["data"]?.ToObject<HuobiOrder[]>() ?? Array.Empty<HuobiOrder>())
                 {
-                    var order = CreateOrder(new MessageOrderHistory((string)item["symbol"]), item);
-                    order.Status = item["state"].ToObject<HuobiSpotOrderState>() == HuobiSpotOrderState.Filled ? OrderStatus.Filled : OrderStatus.Cancelled;
+                    var order = CreateOrder(new MessageOrderHistory(item.SymbolId), item);
+                    order.Status = item.State == HuobiSpotOrderState.Filled ? OrderStatus.Filled : OrderStatus.Cancelled;
                     result.Add(order);
                 }
             }
@@ -283,26 +279,24 @@ namespace HuobiGlobalFullVendor
         /// <summary>Every spot symbol and account gets the part's spot balance calculator (as its spot vendor hands it).</summary>
         protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 낰.낰냰();
 
-        /// <summary>An open order of the exchange ("buy-limit", "submitted"...) as the core's order.</summary>
-        private MessageOpenOrder CreateOrder(JToken item) => CreateOrder(new MessageOpenOrder((string)item["symbol"]), item);
+        /// <summary>An open order of the exchange ("buy-limit", "submitted"...), read into the part's HuobiOrder, as the core's order.</summary>
+        private MessageOpenOrder CreateOrder(HuobiOrder item) => CreateOrder(new MessageOpenOrder(item.SymbolId), item);
 
-        private static T CreateOrder<T>(T order, JToken item) where T : MessageOpenOrder
+        private static T CreateOrder<T>(T order, HuobiOrder item) where T : MessageOpenOrder
         {
-            var type = item["type"].ToObject<HuobiSpotOrderType>();
-            var state = item["state"].ToObject<HuobiSpotOrderState>();
+            var type = item.OriginalOrderType;
             var isLimit = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.SellLimit;
-            var filled = double.Parse((string)item["filled-amount"] ?? "0", CultureInfo.InvariantCulture);
-            order.OrderId = (string)item["id"];
-            order.AccountId = (string)item["account-id"];
+            order.OrderId = item.Id;
+            order.AccountId = item.AccountId.ToString(CultureInfo.InvariantCulture);
             order.OrderTypeId = isLimit ? OrderType.Limit : OrderType.Market;
             order.Side = type is HuobiSpotOrderType.BuyLimit or HuobiSpotOrderType.BuyMarket ? Side.Buy : Side.Sell;
-            order.Price = isLimit ? double.Parse((string)item["price"], CultureInfo.InvariantCulture) : double.NaN;
-            order.TotalQuantity = double.Parse((string)item["amount"], CultureInfo.InvariantCulture);
-            order.FilledQuantity = filled;
-            order.Status = state == HuobiSpotOrderState.PartialFilled ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
-            order.OriginalStatus = (string)item["state"];
+            order.Price = isLimit ? (double)item.Price : double.NaN;
+            order.TotalQuantity = (double)item.Amount;
+            order.FilledQuantity = (double)item.FilledAmount;
+            order.Status = item.State == HuobiSpotOrderState.PartialFilled ? OrderStatus.PartiallyFilled : OrderStatus.Opened;
+            order.OriginalStatus = TradingPlatform.BusinessLayer.Utils.EnumExtensions.GetEnumMember(item.State);
             order.TimeInForce = TimeInForce.GTC;
-            order.LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)item["created-at"]).UtcDateTime;
+            order.LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds(item.CreatedAt).UtcDateTime;
             return order;
         }
     }

@@ -21,7 +21,7 @@ public sealed partial class HuobiVendorTests
 
     private static PlaceOrderRequestParameters Order(string symbol, Side side, string type, double quantity, double price = double.NaN) => new()
     {
-        SymbolId = symbol, Side = side, OrderTypeId = type, Quantity = quantity, Price = price, CancellationToken = CancellationToken.None
+        SymbolId = symbol, Side = side, OrderTypeId = type, Quantity = quantity, Price = price, TimeInForce = TimeInForce.GTC, CancellationToken = CancellationToken.None
     };
 
     private (HuobiTradingConnectors Vendor, ConcurrentQueue<Message> Messages) Connected(HuobiTradingConnectors vendor)

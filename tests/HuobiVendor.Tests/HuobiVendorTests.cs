@@ -119,9 +119,15 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
         {
             Assert.Equal(fixture.Server.AccountId.ToString(), vendor.GetAccounts(CancellationToken.None).First().AccountId);
             var before = fixture.Server.Balance("usdt", "trade");
+            // A limit order's wire type comes from the part's place request, which has none for IOC: refused, nothing frozen.
+            Assert.Equal(TradingOperationResultStatus.Failure, vendor.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 95, Quantity = 2, TimeInForce = TimeInForce.IOC, CancellationToken = CancellationToken.None
+            }).Status);
+            Assert.Equal(0, fixture.Server.Balance("usdt", "frozen"));
             var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters
             {
-                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 95, Quantity = 2, CancellationToken = CancellationToken.None
+                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 95, Quantity = 2, TimeInForce = TimeInForce.GTC, CancellationToken = CancellationToken.None
             });
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
             Assert.Equal(190, fixture.Server.Balance("usdt", "frozen"));
@@ -153,7 +159,7 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
             var from = DateTime.UtcNow.AddMinutes(-1);
             var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters
             {
-                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 1, CancellationToken = CancellationToken.None
+                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 1, TimeInForce = TimeInForce.GTC, CancellationToken = CancellationToken.None
             });
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
 
@@ -189,7 +195,7 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
         {
             var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters
             {
-                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 100, Quantity = 50, CancellationToken = CancellationToken.None
+                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 100, Quantity = 50, TimeInForce = TimeInForce.GTC, CancellationToken = CancellationToken.None
             });
             Assert.Equal(TradingOperationResultStatus.Failure, placed.Status);
             Assert.Equal("trade account balance is not enough", placed.Message);

@@ -3,6 +3,7 @@ using HuobiGlobalFullVendor.API;
 using Newtonsoft.Json;
 using TradingPlatform.BusinessLayer;
 using HuobiGlobalFullVendor.Misc;
+using HuobiGlobalFullVendor.Protocol.REST;
 
 namespace HuobiGlobalFullVendor.Models
 {
