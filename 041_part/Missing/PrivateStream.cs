@@ -1,14 +1,15 @@
 // The spot private stream the part's trading client (HuobiTradingClient, left out on absent bases) subscribes to:
 // absent here, written from its callers. The account WebSocket (HuobiGlobalConsts.SpotWebsocketUrl) takes a signed
 // "auth" request (the part's signer over the sign-in method, host, path and the sorted parameters; the names and values
-// the part's client takes from its hidden Literals table come from the same accessors here, the request's JSON fields
-// are the part's HuobiAuthRequest's), then subscriptions to the part's
+// the part's client takes from its hidden Literals table come from the same accessors here; the request is the part's
+// HuobiAuthRequest), then subscriptions to the part's
 // topics (낰냈: "orders#*" for the order events, fills and cancellations); {"action":"ping"} is answered "pong";
 // pushes carry the topic in "ch" and the event in "data".
 using System.Collections.Concurrent;
 using HuobiGlobalVendor;
 using HuobiGlobalVendor.SignGeneration;
 using HuobiGlobalVendor.Trading;
+using HuobiGlobalFullVendor.Models;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
@@ -42,27 +43,28 @@ namespace HuobiGlobalFullVendor
                 .AddParam(Literals.SignatureMethodParam(), signatureMethod)
                 .AddParam(Literals.SignatureVersionParam(), signatureVersion)
                 .AddParam(Literals.TimestampParam(), timestamp);
-            Request("req", "auth", new JObject
+            var auth = new HuobiAuthRequest
             {
-                ["authType"] = Literals.AuthTypeValue(),
-                ["accessKey"] = accessKey,
-                ["signatureMethod"] = signatureMethod,
-                ["signatureVersion"] = signatureVersion,
-                ["timestamp"] = timestamp,
-                ["signature"] = HuobiGlobalSigner.CreateSignature(secretKey, Literals.SignHttpMethod(), uri.Authority, uri.AbsolutePath, parameters.BuildParams())
-            }, token);
+                Params = new HuobiAuthRequest.AuthParams
+                {
+                    AuthType = Literals.AuthTypeValue(),
+                    AccessKey = accessKey,
+                    SignatureMethod = signatureMethod,
+                    SignatureVersion = signatureVersion,
+                    Timestamp = timestamp,
+                    Signature = HuobiGlobalSigner.CreateSignature(secretKey, Literals.SignHttpMethod(), uri.Authority, uri.AbsolutePath, parameters.BuildParams())
+                }
+            };
+            Request(auth.Action, auth.Channel, JsonConvert.SerializeObject(auth), token);
             foreach (var topic in topics)
-                Request("sub", topic, null, token);
+                Request("sub", topic, new JObject { ["action"] = "sub", ["ch"] = topic }.ToString(Formatting.None), token);
         }
 
-        private void Request(string action, string channel, JObject parameters, CancellationToken token)
+        private void Request(string action, string channel, string request, CancellationToken token)
         {
             var waiter = new TaskCompletionSource<JObject>(TaskCreationOptions.RunContinuationsAsynchronously);
             waiters[action + " " + channel] = waiter;
-            var request = new JObject { ["action"] = action, ["ch"] = channel };
-            if (parameters != null)
-                request["params"] = parameters;
-            Send(request.ToString(Formatting.None));
+            Send(request);
             if (!waiter.Task.Wait(TimeSpan.FromSeconds(10), token))
                 throw new HuobiApiException($"No answer to {action} {channel}");
             var answer = waiter.Task.Result;
