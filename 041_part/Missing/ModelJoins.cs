@@ -1,5 +1,5 @@
 // The few names the part's derivative order models and spot order update name and the part does not hold, written
-// from their callers: the contract a place request is for, the number and time conversions, the stream update base.
+// from their callers: the number and time conversions, the stream update base.
 // The spot balance entry's type (낰냓.Type) is the part's HuobiBalanceType under its hidden name.
 global using 낰낞 = HuobiGlobalFullVendor.API.HuobiBalanceType;
 // The contract models' base (HuobiGlobalSymbol) is the part's REST symbol HuobiSymbol, which has their members; the
@@ -8,6 +8,8 @@ global using 낰낞 = HuobiGlobalFullVendor.API.HuobiBalanceType;
 global using HuobiGlobalSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSymbol;
 global using HuobiContractSymbol = HuobiGlobalFullVendor.API.HuobiGlobalDirectionSymbol;
 global using HuobiSwapUsdtSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSwapSymbol;
+// The contract a derivative place request (PlaceOrderRequest) is for is the part's contract model.
+global using ContractSymbol = HuobiGlobalFullVendor.API.HuobiGlobalDirectionSymbol;
 // The spot place request's stop operator ("gte"/"lte") is the part's HuobiTriggerCondition.
 global using HuobiStopOperator = HuobiGlobalFullVendor.API.HuobiTriggerCondition;
 using System.Globalization;
@@ -27,15 +29,6 @@ namespace HuobiGlobalFullVendor.API
         /// <summary>A time in Unix milliseconds as UTC; none when none was sent.</summary>
         internal static DateTime? ToDateTime(long? milliseconds) =>
             milliseconds == null ? null : DateTimeOffset.FromUnixTimeMilliseconds(milliseconds.Value).UtcDateTime;
-    }
-}
-
-namespace HuobiGlobalFullVendor.Derivatives
-{
-    /// <summary>The contract a derivative place request (PlaceOrderRequest) is for.</summary>
-    internal sealed class ContractSymbol
-    {
-        public string ContractCode { get; init; }
     }
 }
 
