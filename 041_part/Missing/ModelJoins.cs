@@ -1,5 +1,17 @@
 // The few names the part's derivative order models and spot order update name and the part does not hold, written
-// from their callers: the contract a place request is for, the number and time conversions, the stream update base.
+// from their callers: the number and time conversions, the stream update base.
+// The spot balance entry's type (낰냓.Type) is the part's HuobiBalanceType under its hidden name.
+global using 낰낞 = HuobiGlobalFullVendor.API.HuobiBalanceType;
+// The contract models' base (HuobiGlobalSymbol) is the part's REST symbol HuobiSymbol, which has their members; the
+// linear swap's base (HuobiContractSymbol) is the part's contract model HuobiGlobalDirectionSymbol; the leverage
+// selector's linear swap (HuobiSwapUsdtSymbol) is the part's linear swap model.
+global using HuobiGlobalSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSymbol;
+global using HuobiContractSymbol = HuobiGlobalFullVendor.API.HuobiGlobalDirectionSymbol;
+global using HuobiSwapUsdtSymbol = HuobiGlobalFullVendor.Protocol.REST.HuobiSwapSymbol;
+// The contract a derivative place request (PlaceOrderRequest) is for is the part's contract model.
+global using ContractSymbol = HuobiGlobalFullVendor.API.HuobiGlobalDirectionSymbol;
+// The spot place request's stop operator ("gte"/"lte") is the part's HuobiTriggerCondition.
+global using HuobiStopOperator = HuobiGlobalFullVendor.API.HuobiTriggerCondition;
 using System.Globalization;
 using HuobiGlobalFullVendor.API;
 using Newtonsoft.Json;
@@ -17,15 +29,6 @@ namespace HuobiGlobalFullVendor.API
         /// <summary>A time in Unix milliseconds as UTC; none when none was sent.</summary>
         internal static DateTime? ToDateTime(long? milliseconds) =>
             milliseconds == null ? null : DateTimeOffset.FromUnixTimeMilliseconds(milliseconds.Value).UtcDateTime;
-    }
-}
-
-namespace HuobiGlobalFullVendor.Derivatives
-{
-    /// <summary>The contract a derivative place request (PlaceOrderRequest) is for.</summary>
-    internal sealed class ContractSymbol
-    {
-        public string ContractCode { get; init; }
     }
 }
 
@@ -115,12 +118,91 @@ namespace HuobiGlobalFullVendor.API
         int[] AvailableLeverageRates { get; }
     }
 
-    /// <summary>A linear swap's leverage in both margin modes: isolated (the base's) and cross.</summary>
-    internal class HuobiSwapUsdtSymbol : HuobiGlobalDirectionMode
+    /// <summary>
+    /// The kind of a contract model: the contract models (HuobiGlobalSymbol.cs) and the REST symbol models
+    /// (Protocol/REST) name their kinds under these names.
+    /// </summary>
+    internal enum HuobiGlobalSymbolType
     {
-        public int LeverageRate { get; set; }
-        public int[] AvailableLeverageRates { get; set; }
-        public int CrossLeverageRate { get; set; }
-        public int[] AvailableCrossLeverageRates { get; set; }
+        Spot,
+        Derivative,
+        Swap,
+        Futures,
+        CoinSwapContractSymbol,
+        UsdtSwapContractSymbol,
+        UsdtFuturesSymbol
+    }
+
+    /// <summary>What the contract models implement; nothing reads them through it.</summary>
+    internal interface IHuobiGlobalSymbol
+    {
+    }
+}
+
+namespace HuobiGlobalFullVendor.Protocol.REST
+{
+    /// <summary>The REST symbol models' root; nothing reads them through it.</summary>
+    internal abstract class HuobiBaseSymbol
+    {
+    }
+
+    /// <summary>What the linear swap model implements; nothing reads it through it.</summary>
+    internal interface IHuobiSwapSymbol
+    {
+    }
+}
+
+namespace HuobiGlobalFullVendor.Protocol.REST
+{
+    /// <summary>The spot symbol's fee (set after parsing by the left-out spot vendor); nothing reads it here.</summary>
+    internal class HuobiFee
+    {
+    }
+}
+
+namespace HuobiGlobalFullVendor.Models
+{
+    /// <summary>The REST reply envelope's root and the socket requests' root (Models/Scriptnm_4.cs); nothing reads them through it.</summary>
+    internal abstract class HuobiResponseBase
+    {
+    }
+
+    internal abstract class HuobiSocketRequest
+    {
+    }
+}
+
+// The namespace the spot symbol model imports; nothing of it is used.
+namespace Utils
+{
+}
+
+namespace HuobiGlobalFullVendor.API
+{
+    internal static class HuobiExtensions
+    {
+        /// <summary>A number as the spot place request sends it (text, invariant, in full).</summary>
+        internal static string ToHuobiString(double value) => FormatHelper.FormatNumber(value);
+    }
+}
+
+namespace HuobiGlobalFullVendor.Misc
+{
+    /// <summary>The symbol names' parts the REST symbol model joins: hidden strings (absent), markers of their names.</summary>
+    internal static class Vars
+    {
+        internal static class Prefixes
+        {
+            internal static string _USDT() => "{_USDT}";
+            internal static string _CoinSwap() => "{_CoinSwap}";
+            internal static string _Swap() => "{_Swap}";
+            internal static string _Futures() => "{_Futures}";
+            internal static string _UnderScore() => "{_UnderScore}";
+        }
+
+        internal static class CurrencyPair
+        {
+            internal static string Divider => "{Divider}";
+        }
     }
 }
