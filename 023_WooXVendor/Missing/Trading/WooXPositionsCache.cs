@@ -31,7 +31,7 @@ namespace WooXVendor
 
     /// <summary>
     /// The trading vendor's positions with their take-profit/stop-loss legs: the part's PositionCache (Core/_._.cs)
-    /// under the names the vendor calls.
+    /// under the names the vendor calls; a position's take-profit/stop-loss legs are its SlTpOrders.
     /// </summary>
     internal class WooXPositionsCache<T> : IEnumerable<T>, System.IDisposable where T : class, IIdentifiable
     {
@@ -49,31 +49,12 @@ namespace WooXVendor
 
         public void DetachOrder(MessageOpenOrder order) => this.cache.RemoveSlTpOrder(order);
 
-        public bool TryGetEntry(string positionId, out WooXPositionEntry<T> entry)
-        {
-            entry = this.cache.TryGetSlTp(positionId, out var orders) ? new WooXPositionEntry<T>(orders) : null;
-            return entry != null;
-        }
+        public bool TryGetEntry(string positionId, out SlTpOrders<T> entry) => this.cache.TryGetSlTp(positionId, out entry);
 
         public IEnumerator<T> GetEnumerator() => this.cache.GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => this.GetEnumerator();
 
         public void Dispose() => this.cache.Dispose();
-    }
-
-    /// <summary>A position's take-profit and stop-loss legs (PositionCache's SlTpOrders).</summary>
-    internal class WooXPositionEntry<T> where T : class, IIdentifiable
-    {
-        private readonly SlTpOrders<T> orders;
-
-        public WooXPositionEntry(SlTpOrders<T> orders) => this.orders = orders;
-
-        public MessageOpenOrder TakeProfit => this.orders.TakeProfit;
-        public MessageOpenOrder StopLoss => this.orders.StopLoss;
-        public bool HasTakeProfit => this.orders.HasTakeProfit;
-        public bool HasStopLoss => this.orders.HasStopLoss;
-
-        public void ClearOrders() => this.orders.Clear();
     }
 }

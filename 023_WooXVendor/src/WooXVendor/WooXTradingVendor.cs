@@ -555,7 +555,7 @@ namespace WooXVendor
             }
 
             PlaceOrderRequestParameters restoreRequest = null;
-            WooXPositionEntry<WooXPosition> positionEntry = null;
+            Core.SlTpOrders<WooXPosition> positionEntry = null;
             // Cancelling one leg of a position TP/SL pair also removes the other leg on the
             // exchange. So the surviving leg is captured before the cancel and placed again
             // afterwards.
@@ -594,7 +594,7 @@ namespace WooXVendor
             {
                 // The entry is cleared before re-placing, so the stream updates for the new order
                 // can register it fresh.
-                positionEntry.ClearOrders();
+                positionEntry.Clear();
                 return PlacePositionalOrder(symbol, restoreRequest);
             }
 
