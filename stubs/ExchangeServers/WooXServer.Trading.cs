@@ -361,6 +361,13 @@ public partial class WooXServer
         };
         if (o.AlgoType != null)
         {
+            // an algo order answers under the exchange's algo keys: its id, status and average price
+            foreach (var (key, algoKey) in new[] { ("orderId", "algoOrderId"), ("status", "algoStatus"), ("averagePrice", "averageExecutedPrice") })
+            {
+                var value = json[key];
+                json.Remove(key);
+                json[algoKey] = value;
+            }
             json["algoType"] = o.AlgoType;
             json["triggerPrice"] = o.TriggerPrice;
             if (o.RootId != null)

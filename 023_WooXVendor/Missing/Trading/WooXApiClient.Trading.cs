@@ -31,6 +31,8 @@ namespace WooXVendor
 
         private readonly HttpClient privateHttp = new();
         private readonly JsonSerializerSettings jsonSettings = new() { NullValueHandling = NullValueHandling.Ignore, ContractResolver = new Newtonsoft.Json.Serialization.CamelCasePropertyNamesContractResolver() };
+        // Answers are read by the models' own keys (the algo order binds its raw times' keys and shows them as times).
+        private readonly JsonSerializerSettings readSettings = new() { NullValueHandling = NullValueHandling.Ignore };
         private WooXPrivateStream privateSocket;
         private WooXExecutionReportHandler executionReport;
         private WooXAlgoOrderHandler algoOrder;
@@ -229,7 +231,7 @@ namespace WooXVendor
                     this.executionReport?.Invoke(data.ToObject<WooXExecutionReport>());
                     break;
                 case "algoexecutionreportv2":
-                    this.algoOrder?.Invoke(data.ToObject<WooXAlgoOrder>());
+                    this.algoOrder?.Invoke(data.ToObject<API.Models.WooXAlgoOrder>());
                     break;
                 case "position":
                     this.position?.Invoke(data.ToObject<WooXPositionUpdate>());
@@ -271,7 +273,7 @@ namespace WooXVendor
                 using var answer = this.privateHttp.Send(request, token);
                 using var reader = new System.IO.StreamReader(answer.Content.ReadAsStream(token));
                 var text = reader.ReadToEnd();
-                response = JsonConvert.DeserializeObject<T>(text, this.jsonSettings) ?? new T { Message = answer.ReasonPhrase };
+                response = JsonConvert.DeserializeObject<T>(text, this.readSettings) ?? new T { Message = answer.ReasonPhrase };
             }
             catch (Exception ex) when (ex is HttpRequestException or OperationCanceledException or JsonException or UriFormatException or System.IO.IOException)
             {

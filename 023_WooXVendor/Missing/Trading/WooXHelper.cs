@@ -43,7 +43,7 @@ namespace WooXVendor.API
             _ => GetOrderTypeId(order.Type)
         };
 
-        internal static TimeInForce GetTimeInForce(WooXOrderBase order) => order.Type switch
+        internal static TimeInForce GetTimeInForce(IWooXOrder order) => order.Type switch
         {
             WooXOrderType.ImmediateOrCancel => TimeInForce.IOC,
             WooXOrderType.FillOrKill => TimeInForce.FOK,

@@ -8,7 +8,7 @@ namespace WooXVendor.API
 {
     // The private stream's handlers (WooXApiClient.Subscribe/Unsubscribe take them).
     internal delegate void WooXExecutionReportHandler(WooXExecutionReport report);
-    internal delegate void WooXAlgoOrderHandler(WooXAlgoOrder algoOrder);
+    internal delegate void WooXAlgoOrderHandler(Models.WooXAlgoOrder algoOrder);
     internal delegate void WooXPositionHandler(WooXPositionUpdate position);
     internal delegate void WooXBalanceUpdateHandler(WooXBalanceUpdate balanceUpdate);
     internal delegate void WooXAccountInfoHandler(global::WooXVendor.API.Models.WooXAccountInfo accountInfo);

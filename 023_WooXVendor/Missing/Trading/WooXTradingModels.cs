@@ -5,6 +5,9 @@ global using WooXBalance = WooXConnector.Models.WooXBalanceItem;
 global using WooXBalanceUpdate = WooXVendor.Models.WooXBalances;
 // A symbol's ticker (close and mark price: the vendor's cross rates and position mark prices) is the part's WooXTicker.
 global using WooXTickerInfo = WooXVendor.Models.WooXTicker;
+// An algo order (stop, take-profit/stop-loss, trailing, positional TP/SL) with its child legs, as the algo order lists
+// give it and the private stream reports its change (with its fill), is the part's API/Models/WooXAlgoOrder.
+global using WooXAlgoOrderItem = WooXVendor.API.Models.WooXAlgoOrder;
 using System;
 using Newtonsoft.Json;
 using WooXVendor.Models.Private;
@@ -16,10 +19,10 @@ namespace WooXVendor.API
     // are Unix milliseconds.
 
     /// <summary>
-    /// What regular orders, stream execution reports and algo orders share: the part's order base (API/Core, symbol,
-    /// type, side, price, quantity, position side, status, visible quantity) with the ids, fills, tag and time.
+    /// The regular orders and stream execution reports: the part's order base (API/Core, symbol, type, side, price,
+    /// quantity, position side, status, visible quantity) with the ids, fills, tag and time (IWooXOrder).
     /// </summary>
-    internal abstract class WooXOrderBase : Core.WooXOrderBase
+    internal abstract class WooXOrderBase : Core.WooXOrderBase, IWooXOrder
     {
         public string OrderId { get; set; }
         public double? AveragePrice { get; set; }
@@ -62,27 +65,33 @@ namespace WooXVendor.API
         public string FeeAsset { get; set; }
     }
 
-    /// <summary>An algo order (stop, take-profit/stop-loss, trailing, positional TP/SL) with its child legs.</summary>
-    internal class WooXAlgoOrderItem : WooXOrderBase
+    /// <summary>
+    /// What regular and algo orders share (the part's order models implement it): the order base's fields with the
+    /// id, the average price and executed quantity, the tag, reduce-only and the time.
+    /// </summary>
+    internal interface IWooXOrder
     {
-        public WooXAlgoOrderType? AlgoType { get; set; }
-        public WooXAlgoOrderItem[] ChildOrders { get; set; }
-        public double? TriggerPrice { get; set; }
-        public double? CallbackValue { get; set; }
-        public double? ExtremePrice { get; set; }
-        public bool IsActivated { get; set; }
-        public double? ActivatedPrice { get; set; }
-        public string RootAlgoOrderId { get; set; }
+        string Symbol { get; }
+        WooXOrderType? Type { get; }
+        WooXSide? Side { get; }
+        double? Quantity { get; }
+        double? Price { get; }
+        WooXOrderStatus? Status { get; }
+        double? Visible { get; }
+        string OrderId { get; }
+        double? AveragePrice { get; }
+        double? Executed { get; }
+        string OrderTag { get; }
+        bool IsReduceOnly { get; }
+        DateTime? Time { get; }
     }
 
-    /// <summary>The private stream's report of an algo order's change (with its fill, where it filled).</summary>
-    internal class WooXAlgoOrder : WooXAlgoOrderItem, IWooXExecution
+    /// <summary>
+    /// An algo order's report (API/Models/WooXAlgoOrder): the private stream's algo report carries its fill, so it is
+    /// an execution.
+    /// </summary>
+    internal interface IWooXAlgoOrderInfo : IWooXExecution
     {
-        public string TradeId { get; set; }
-        public double? ExecutedPrice { get; set; }
-        public double? ExecutedQuantity { get; set; }
-        public double? Fee { get; set; }
-        public string FeeAsset { get; set; }
     }
 
     /// <summary>The account (WooXAccountInfo's settings and fee rates, the account id and alias).</summary>

@@ -163,7 +163,7 @@ namespace WooXVendor
             {
                 if (algoOrder.ChildOrders != null)
                 {
-                    foreach (var childOrder in algoOrder.ChildOrders)
+                    foreach (WooXAlgoOrderItem childOrder in algoOrder.ChildOrders)
                     {
                         if (TryCreateAlgoOpenOrder(childOrder, out var childOpenOrder))
                         {
@@ -1222,7 +1222,7 @@ namespace WooXVendor
             ProcessOrderUpdate(algoOrder);
         }
 
-        private void ProcessOrderUpdate(WooXOrderBase order)
+        private void ProcessOrderUpdate(IWooXOrder order)
         {
             MessageOpenOrder openOrderMessage = null;
             MessageOrderHistory historyMessage = null;
@@ -1648,7 +1648,7 @@ namespace WooXVendor
             return cryptoAccount != null;
         }
 
-        private bool TryCreateOpenOrder(WooXOrderBase order, out MessageOpenOrder openOrder)
+        private bool TryCreateOpenOrder(IWooXOrder order, out MessageOpenOrder openOrder)
         {
             openOrder = null;
             if (order == null)
@@ -1787,7 +1787,7 @@ namespace WooXVendor
             }
         }
 
-        private bool TryCreateRegularOpenOrder(WooXOrderBase order, out MessageOpenOrder openOrder)
+        private bool TryCreateRegularOpenOrder(IWooXOrder order, out MessageOpenOrder openOrder)
         {
             openOrder = null;
             if (!Symbols.TryGetValue(order.Symbol, out var symbol))
@@ -1936,7 +1936,7 @@ namespace WooXVendor
             return null;
         }
 
-        private void FillOpenOrder(WooXOrderBase order, MessageOpenOrder openOrder)
+        private void FillOpenOrder(IWooXOrder order, MessageOpenOrder openOrder)
         {
             var additionalInfo = new List<AdditionalInfoItem>();
             openOrder.AccountId = wooXAccount.Id;
