@@ -62,15 +62,15 @@ namespace GateIOVendor
                         this.OnOrder(this.CreateSpotOrder(o), o.Event == GateIOSpotOrderWebSocketResponseEvent.finish, o.FinishAs.ToString());
                     break;
                 case GateIOWebsocketChannels.FuturesOrders:
-                    foreach (var o in items)
-                        this.OnOrder(this.CreateFuturesOrder(o, market), (string)o["status"] == "finished", (string)o["finish_as"]);
+                    foreach (var o in items.Select(i => i.ToObject<GateIOFuturesOrder>()))
+                        this.OnOrder(this.CreateFuturesOrder(o, market), o.Status == GateIOFuturesOrderStatus.finished, o.FinishAs.ToString());
                     break;
                 case GateIOWebsocketChannels.SpotUserTrades:
                     foreach (var t in items)
                         this.PushMessage(this.CreateSpotTrade(t));
                     break;
                 case GateIOWebsocketChannels.FuturesUserTrades:
-                    foreach (var t in items)
+                    foreach (var t in items.Select(i => i.ToObject<GateIOFuturesTrade>()))
                         this.PushMessage(this.CreateFuturesTrade(t, market));
                     break;
                 case GateIOWebsocketChannels.FuturesPositions:
@@ -153,23 +153,23 @@ namespace GateIOVendor
             Fee = new PnLItem { AssetID = t.FeeCurrency, Value = t.Fee ?? 0 }
         };
 
-        /// <summary>A futures fill: signed size in contracts (negative sells), fee in the settle currency.</summary>
-        private MessageTrade CreateFuturesTrade(JObject t, string settle)
+        /// <summary>A futures fill, the part's GateIOFuturesTrade: signed size in contracts (negative sells), fee in the settle
+        /// currency, its time in seconds (create_time).</summary>
+        private MessageTrade CreateFuturesTrade(GateIOFuturesTrade t, string settle)
         {
-            double size = D(t["size"]);
-            string symbolId = ContractId((string)t["contract"], settle);
+            string symbolId = ContractId(t.Contract, settle);
             return new MessageTrade(symbolId)
             {
-                TradeId = (string)t["id"],
+                TradeId = t.Id,
                 AccountId = this.FuturesAccountId(settle),
-                OrderId = (string)t["order_id"],
+                OrderId = t.OrderId,
                 PositionId = symbolId,
-                OrderTypeId = this.OrderTypeOf((string)t["order_id"]),
-                Side = size < 0 ? Side.Sell : Side.Buy,
-                Price = D(t["price"]),
-                Quantity = Math.Abs(size),
-                DateTime = DateTimeOffset.FromUnixTimeMilliseconds(t["create_time_ms"] != null ? (long)D(t["create_time_ms"]) : (long)(D(t["create_time"]) * 1000)).UtcDateTime,
-                Fee = new PnLItem { AssetID = settle.ToUpperInvariant(), Value = D(t["fee"]) }
+                OrderTypeId = this.OrderTypeOf(t.OrderId),
+                Side = t.Amount < 0 ? Side.Sell : Side.Buy,
+                Price = t.Price,
+                Quantity = Math.Abs(t.Amount),
+                DateTime = t.Time,
+                Fee = new PnLItem { AssetID = settle.ToUpperInvariant(), Value = t.Fee ?? 0 }
             };
         }
 
@@ -205,7 +205,8 @@ namespace GateIOVendor
 
         /// <summary>
         /// The account's fills between From and To: spot /spot/my_trades, futures /futures/{settle}/my_trades_timerange
-        /// (from/to in seconds, 100 a page, newest first; a full page asks again up to its oldest fill).
+        /// (from/to in seconds, 100 a page, newest first; a full page asks again up to its oldest fill). A futures fill's
+        /// time is whole seconds, so fills of one second keep the exchange's order (rising ids).
         /// </summary>
         public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
         {
@@ -214,8 +215,8 @@ namespace GateIOVendor
             if (this.Settings.Products.UseSpot)
                 this.LoadPages("/spot/my_trades", null, parameters.From, parameters.To, token, this.CreateSpotTrade, t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
             foreach (var settle in this.Settles)
-                this.LoadPages($"/futures/{settle}/my_trades_timerange", null, parameters.From, parameters.To, token, t => this.CreateFuturesTrade(t, settle), t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
-            return trades.Values.Where(t => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(t.SymbolId)).OrderBy(t => t.DateTime).ToList();
+                this.LoadPages($"/futures/{settle}/my_trades_timerange", null, parameters.From, parameters.To, token, t => this.CreateFuturesTrade(t.ToObject<GateIOFuturesTrade>(), settle), t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
+            return trades.Values.Where(t => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(t.SymbolId)).OrderBy(t => t.DateTime).ThenBy(t => t.TradeId.Length).ThenBy(t => t.TradeId, StringComparer.Ordinal).ToList();
         }
 
         /// <summary>
@@ -229,7 +230,7 @@ namespace GateIOVendor
             if (this.Settings.Products.UseSpot)
                 this.LoadPages("/spot/orders", "status=finished&", parameters.From, parameters.To, token, o => History(this.CreateSpotOrder(o), (string)o["finish_as"]), h => h.OrderId, h => h.LastUpdateTime, orders);
             foreach (var settle in this.Settles)
-                this.LoadPages($"/futures/{settle}/orders_timerange", null, parameters.From, parameters.To, token, o => History(this.CreateFuturesOrder(o, settle), (string)o["finish_as"]), h => h.OrderId, h => h.LastUpdateTime, orders);
+                this.LoadPages($"/futures/{settle}/orders_timerange", null, parameters.From, parameters.To, token, o => { var f = o.ToObject<GateIOFuturesOrder>(); return History(this.CreateFuturesOrder(f, settle), f.FinishAs.ToString()); }, h => h.OrderId, h => h.LastUpdateTime, orders);
             return orders.Values.Where(h => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(h.SymbolId)).OrderBy(h => h.LastUpdateTime).ToList();
         }
 

@@ -77,9 +77,11 @@ namespace GateIOVendor
                     return false;
                 if (f == null)
                     continue;
-                this.futuresUserId ??= (string)f["user"];
-                double total = D(f["total"]), available = D(f["available"]);
-                loaded.Add(new MessageCryptoAssetBalances { AccountId = this.FuturesAccountId(settle), AssetId = ((string)f["currency"] ?? settle).ToUpperInvariant(), TotalBalance = total, AvailableBalance = available, ReservedBalance = total - available, Equity = total + D(f["unrealised_pnl"]) });
+                var a = f.ToObject<GateIOTradingAccount>();
+                if (a.UserId != 0)
+                    this.futuresUserId ??= a.UserId.ToString(CultureInfo.InvariantCulture);
+                double total = double.Parse(a.Total ?? "0", NumberStyles.Float, CultureInfo.InvariantCulture), available = a.AvailableBalance;
+                loaded.Add(new MessageCryptoAssetBalances { AccountId = this.FuturesAccountId(settle), AssetId = a.GateIOAccountId ?? settle.ToUpperInvariant(), TotalBalance = total, AvailableBalance = available, ReservedBalance = total - available, Equity = total + a.UnrealisedPNL });
             }
 
             lock (this.balances)
@@ -158,22 +160,25 @@ namespace GateIOVendor
             };
         }
 
-        private MessageOpenOrder CreateFuturesOrder(JObject o, string settle)
+        private MessageOpenOrder CreateFuturesOrder(JObject o, string settle) => this.CreateFuturesOrder(o.ToObject<GateIOFuturesOrder>(), settle);
+
+        /// <summary>A contract's order as the exchange answers or pushes it (the part's GateIOFuturesOrder): signed size in
+        /// contracts (negative sells), price 0 for a market order.</summary>
+        private MessageOpenOrder CreateFuturesOrder(GateIOFuturesOrder o, string settle)
         {
-            double size = D(o["size"]), left = D(o["left"] ?? o["size"]);
-            double price = D(o["price"]);
-            return new MessageOpenOrder(ContractId((string)o["contract"], settle))
+            double size = o.Amount, left = o.Left, price = o.Price ?? 0;
+            return new MessageOpenOrder(ContractId(o.Contract, settle))
             {
-                OrderId = (string)o["id"],
+                OrderId = o.Id,
                 AccountId = this.FuturesAccountId(settle),
                 Side = size < 0 ? Side.Sell : Side.Buy,
                 OrderTypeId = price == 0 ? OrderType.Market : OrderType.Limit,
                 Price = price,
                 TotalQuantity = Math.Abs(size),
                 FilledQuantity = Math.Abs(size) - Math.Abs(left),
-                TimeInForce = (string)o["tif"] == "ioc" ? TimeInForce.IOC : TimeInForce.GTC,
+                TimeInForce = o.TIF == GateIOOrderTimeInForce.ioc ? TimeInForce.IOC : TimeInForce.GTC,
                 Status = Math.Abs(left) < Math.Abs(size) ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
-                LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds((long)(D(o["create_time"]) * 1000)).UtcDateTime
+                LastUpdateTime = o.CreateTime
             };
         }
 

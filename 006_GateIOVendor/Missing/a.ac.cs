@@ -17,6 +17,7 @@ namespace a
         internal static string 냊() => "{냊}";
         internal static string 낧() => "{낧}";
         internal static string 냲() => "{냲}";
+        internal static string 냎() => "{냎}";
     }
 }
 

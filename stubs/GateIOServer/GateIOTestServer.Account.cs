@@ -58,7 +58,7 @@ public sealed partial class GateIOTestServer
         return new JsonObject
         {
             ["id"] = long.Parse(o.Id), ["contract"] = o.Symbol, ["size"] = sign * (long)o.Amount, ["left"] = sign * (long)o.Left, ["price"] = Num(o.Price), ["tif"] = "gtc",
-            ["status"] = o.Open ? "open" : "finished", ["finish_as"] = finishAs, ["create_time"] = o.Created.ToUnixTimeSeconds()
+            ["status"] = o.Open ? "open" : "finished", ["finish_as"] = finishAs ?? "_new", ["create_time"] = o.Created.ToUnixTimeSeconds()
         };
     }
 
@@ -97,7 +97,7 @@ public sealed partial class GateIOTestServer
         else
         {
             long size = (o.Side == "sell" ? -1 : 1) * (long)amount;
-            fill = new JsonObject { ["id"] = long.Parse(id), ["create_time_ms"] = ms, ["contract"] = o.Symbol, ["order_id"] = o.Id, ["size"] = size, ["price"] = Num(price), ["role"] = "maker", ["fee"] = Num(Math.Abs(size) * price * 0.0001) };
+            fill = new JsonObject { ["id"] = long.Parse(id), ["create_time"] = ms / 1000, ["create_time_ms"] = ms, ["contract"] = o.Symbol, ["order_id"] = o.Id, ["size"] = size, ["price"] = Num(price), ["role"] = "maker", ["fee"] = Num(Math.Abs(size) * price * 0.0001) };
             var p = positions.AddOrUpdate(o.Symbol, (size, price), (_, old) =>
             {
                 long next = old.Size + size;

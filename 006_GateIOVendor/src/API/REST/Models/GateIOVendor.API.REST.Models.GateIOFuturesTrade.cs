@@ -115,6 +115,6 @@ namespace GateIOVendor.API.REST.Models
         /// Builds the platform instrument id from the futures type and Contract. It is computed on
         /// every read, so it follows any later change to Contract.
         /// </summary>
-        public string InstrumentId => GateIOInstrumentHelper.GetInstrumentId(GateIOInstrumentType.Futures, Contract);
+        public string InstrumentId => OrderProcessor.GetInstrumentId(GateIOInstrumentType.Futures, Contract);
     }
 }

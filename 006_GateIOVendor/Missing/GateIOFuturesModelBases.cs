@@ -1,0 +1,35 @@
+namespace GateIOVendor.API
+{
+    /// <summary>
+    /// The instrument id of the part's futures models (GateIOFuturesOrder, GateIOFuturesTrade): as the left-out
+    /// Utils/GateIOHelper.GetSymbolId builds it, a contract's name with the hidden futures suffix, a pair as it is.
+    /// </summary>
+    internal static class OrderProcessor
+    {
+        internal static string GetInstrumentId(GateIOInstrumentType instrumentType, string symbol) => instrumentType == GateIOInstrumentType.Futures ? symbol + a.ac.냎() : symbol;
+    }
+
+    /// <summary>The currency the part's GateIOTradingAccount names its account by: the exchange's code in capitals.</summary>
+    internal static class GateIOHelper
+    {
+        internal static string NormalizedCurrency(string currency) => currency?.ToUpperInvariant();
+    }
+}
+
+namespace GateIOVendor.API.REST.Models
+{
+    /// <summary>The base of the part's GateIOFuturesOrder; the built code reads that model itself, so it holds nothing.</summary>
+    internal abstract class GateIOOrderBase
+    {
+    }
+
+    /// <summary>An order of the exchange, as GateIOFuturesOrder says it is; nothing reads it through the interface.</summary>
+    internal interface IGateIOOrder
+    {
+    }
+
+    /// <summary>The base of the part's GateIOFuturesTrade; the built code reads that model itself, so it holds nothing.</summary>
+    internal abstract class GateIOMessageBase
+    {
+    }
+}
