@@ -2,6 +2,7 @@ namespace KuCoinVendor
 {
     using TradingPlatform.BusinessLayer.Integration;
     using API;
+    using MarketKind = global::KuCoinVendor.Internal.MarketKind;
 
     /// <summary>One client an adapter runs: its market and, for private clients, its credentials.</summary>
     internal interface IClientSettings
@@ -9,12 +10,6 @@ namespace KuCoinVendor
         MarketKind Market { get; }
         KuCoinEnvironment Environment { get; }
         KuCoinCredentials Credentials { get; }
-    }
-
-    internal enum MarketKind
-    {
-        Spot,
-        Derivative
     }
 
     /// <summary>The public market a client reads: spot or derivatives, each on its own environment.</summary>
@@ -36,7 +31,7 @@ namespace KuCoinVendor
 
         internal sealed class MarketDerivative : PublicApiMarket
         {
-            public MarketDerivative(KuCoinEnvironment environment) : base(MarketKind.Derivative, environment) { }
+            public MarketDerivative(KuCoinEnvironment environment) : base(MarketKind.Futures, environment) { }
         }
     }
 
@@ -113,7 +108,7 @@ namespace KuCoinVendor
 
         public KuCoinAsset Asset { get; }
         public KuCoinPnLCalcualtionSource PnLCalculationSource { get; set; }
-        public MarketKind Market => MarketKind.Derivative;
+        public MarketKind Market => MarketKind.Futures;
         public KuCoinEnvironment Environment => this.Credentials.Environment;
         public KuCoinCredentials Credentials { get; }
     }

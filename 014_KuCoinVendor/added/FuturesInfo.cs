@@ -7,10 +7,10 @@ global using SymbolInfoBase = KuCoinVendor.Futures.KuCoinSymbol;
 global using SymbolKind = KuCoinVendor.Api.KuCoinSymbolType;
 // An account row's type (main, trade, margin) is the part's AccountKind.
 global using AccountType = KuCoinVendor.Internal.AccountKind;
-// The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of added/Api/Common.
+// The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of Internal/CJ.cs.
 global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
-global using KuCoinOrderSide = KuCoinVendor.Api.Common.OrderSide;
-global using KuCoinOrderType = KuCoinVendor.Api.Common.OrderType;
+global using KuCoinOrderSide = KuCoinVendor.Internal.SideCode;
+global using KuCoinOrderType = KuCoinVendor.Internal.OrderKind;
 
 namespace KuCoinVendor.Api
 {

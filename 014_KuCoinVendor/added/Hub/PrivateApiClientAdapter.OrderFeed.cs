@@ -9,9 +9,9 @@ namespace KuCoinVendor.Hub
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
-    using ChangeType = global::KuCoinVendor.Api.Common.OrderChangeType;
-    using KuCoinOrderSide = global::KuCoinVendor.Api.Common.OrderSide;
-    using KuCoinOrderType = global::KuCoinVendor.Api.Common.OrderType;
+    using ChangeType = global::KuCoinVendor.Internal.OrderEventType;
+    using KuCoinOrderSide = global::KuCoinVendor.Internal.SideCode;
+    using KuCoinOrderType = global::KuCoinVendor.Internal.OrderKind;
 
     /// <summary>
     /// The private spot order feed: a signed bullet-private token opens the account's own WebSocket connection, the

@@ -1,6 +1,7 @@
 namespace KuCoinVendor.Hub
 {
     using System;
+    using MarketKind = global::KuCoinVendor.Internal.MarketKind;
     using System.Collections.Concurrent;
     using System.Collections.Generic;
     using System.Globalization;

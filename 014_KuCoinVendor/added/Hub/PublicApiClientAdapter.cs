@@ -1,6 +1,7 @@
 namespace KuCoinVendor.Hub
 {
     using System;
+    using MarketKind = global::KuCoinVendor.Internal.MarketKind;
     using System.Collections.Concurrent;
     using System.Collections.Generic;
     using System.Diagnostics;
@@ -12,6 +13,7 @@ namespace KuCoinVendor.Hub
     using global::KuCoinVendor.Api.Common;
     using global::KuCoinVendor.Api.Models;
     using global::KuCoinVendor.Futures;
+    using SideCode = global::KuCoinVendor.Internal.SideCode;
     using global::KuCoinVendor.Spot;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
@@ -42,7 +44,7 @@ namespace KuCoinVendor.Hub
             var spot = settings.FirstOrDefault(s => s.Market == MarketKind.Spot);
             if (spot != null)
                 this.PublicRest = new KuCoinRestClient(spot.Environment);
-            var derivative = settings.FirstOrDefault(s => s.Market == MarketKind.Derivative);
+            var derivative = settings.FirstOrDefault(s => s.Market == MarketKind.Futures);
             if (derivative != null)
                 this.DerivativeRest = new KuCoinRestClient(derivative.Environment);
         }
@@ -266,7 +268,7 @@ namespace KuCoinVendor.Hub
                     var fill = data.ToObject<OrderFill>();
                     var last = new Last(symbol, fill.Price.GetValueOrDefault(), fill.Size.GetValueOrDefault(), fill.Time)
                     {
-                        AggressorFlag = fill.Side == OrderSide.Buy ? AggressorFlag.Buy : AggressorFlag.Sell
+                        AggressorFlag = fill.Side == SideCode.Buy ? AggressorFlag.Buy : AggressorFlag.Sell
                     };
                     this.PushMessage(last);
                     break;
@@ -349,7 +351,7 @@ namespace KuCoinVendor.Hub
                     var at = t.Time;
                     if (at < requestParameters.FromTime.ToUniversalTime() || at > toTime)
                         continue;
-                    items.Add(new HistoryItemLast { TicksLeft = at.Ticks, Price = t.Price.GetValueOrDefault(), Volume = t.Size.GetValueOrDefault(), AggressorFlag = t.Side == OrderSide.Buy ? AggressorFlag.Buy : AggressorFlag.Sell });
+                    items.Add(new HistoryItemLast { TicksLeft = at.Ticks, Price = t.Price.GetValueOrDefault(), Volume = t.Size.GetValueOrDefault(), AggressorFlag = t.Side == SideCode.Buy ? AggressorFlag.Buy : AggressorFlag.Sell });
                 }
             }
 

@@ -183,7 +183,7 @@ namespace KuCoinVendor.Internal
         Isolated = 1,
     }
     internal delegate void UserEventHandler(IUserEvent userEvent);
-    internal delegate void OrderHandler(KuCoinVendor.OrderInfo order);
+    internal delegate void OrderHandler(global::KuCoinVendor.OrderInfo order);
     internal delegate void OrderMarginHandler(IOrderMargin margin);
     internal enum MarketKind
     {
@@ -203,7 +203,7 @@ namespace KuCoinVendor.Internal
     /// <summary>
     /// isSnapshot tells a full initial state apart from an incremental update.
     /// </summary>
-    internal delegate void TickerStatisticsHandler(KuCoinVendor.KuCoinSymbol symbol, ITickerStatistics statistics, bool isSnapshot);
+    internal delegate void TickerStatisticsHandler(global::KuCoinVendor.Futures.KuCoinSymbol symbol, ITickerStatistics statistics, bool isSnapshot);
     internal interface IMarginEnabled
     {
         bool IsMarginEnabled { get; }
@@ -220,27 +220,27 @@ namespace KuCoinVendor.Internal
         Completed = 3,
         Failed = 4,
     }
-    internal delegate void IndexPriceHandler(KuCoinVendor.IndexSymbol symbol, IIndexPrice indexPrice);
-    internal delegate void MarkPriceHandler(KuCoinVendor.KuCoinSymbol symbol, IMarkPrice markPrice);
+    internal delegate void IndexPriceHandler(global::KuCoinVendor.IndexSymbol symbol, IIndexPrice indexPrice);
+    internal delegate void MarkPriceHandler(global::KuCoinVendor.Futures.KuCoinSymbol symbol, IMarkPrice markPrice);
     internal interface ISymbolResolver
     {
         bool Contains(string symbolName);
-        bool TryGetSymbol(string symbolName, out KuCoinVendor.KuCoinSymbol symbol);
+        bool TryGetSymbol(string symbolName, out global::KuCoinVendor.Futures.KuCoinSymbol symbol);
     }
-    internal delegate void SymbolLevelHandler(KuCoinVendor.KuCoinSymbol symbol, KuCoinVendor.BookLevel level);
+    internal delegate void SymbolLevelHandler(global::KuCoinVendor.Futures.KuCoinSymbol symbol, global::KuCoinVendor.BookLevel level);
     internal interface ISymbolDetailsLoader
     {
         /// <summary>
         /// On failure the message comes back through the out parameter instead of an exception.
         /// </summary>
-        KuCoinVendor.SymbolDetails LoadDetails(KuCoinVendor.KuCoinSymbol symbol, System.Threading.CancellationToken ct, out string exception);
+        global::KuCoinVendor.SymbolDetails LoadDetails(global::KuCoinVendor.Futures.KuCoinSymbol symbol, System.Threading.CancellationToken ct, out string exception);
     }
     internal interface IFundingSource
     {
-        KuCoinVendor.KuCoinSymbol FundingSymbol { get; }
+        global::KuCoinVendor.Futures.KuCoinSymbol FundingSymbol { get; }
         IFundingInfo FundingInfo { get; }
     }
-    internal delegate void TradeHandler(KuCoinVendor.TradeInfo trade);
+    internal delegate void TradeHandler(global::KuCoinVendor.TradeInfo trade);
     internal interface IBalanceInfo
     {
         System.Nullable<double> AvailableBalance { get; }
@@ -262,9 +262,9 @@ namespace KuCoinVendor.Internal
     /// <summary>
     /// Asks and bids arrive as separate sequences for the same symbol.
     /// </summary>
-    internal delegate void OrderBookHandler(KuCoinVendor.KuCoinSymbol symbol, System.Collections.Generic.IEnumerable<KuCoinVendor.BookLevel> asks, System.Collections.Generic.IEnumerable<KuCoinVendor.BookLevel> bids);
-    internal delegate void PositionHandler(KuCoinVendor.KuCoinSymbol symbol, KuCoinVendor.PositionInfo position);
-    internal delegate void FillHandler(KuCoinVendor.FillInfo fill);
-    internal delegate void FundingHandler(KuCoinVendor.KuCoinSymbol symbol, System.DateTime time, IFundingInfo funding);
-    internal delegate void BestQuoteHandler(KuCoinVendor.KuCoinSymbol symbol, IBestQuote quote);
+    internal delegate void OrderBookHandler(global::KuCoinVendor.Futures.KuCoinSymbol symbol, System.Collections.Generic.IEnumerable<global::KuCoinVendor.BookLevel> asks, System.Collections.Generic.IEnumerable<global::KuCoinVendor.BookLevel> bids);
+    internal delegate void PositionHandler(global::KuCoinVendor.Futures.KuCoinSymbol symbol, global::KuCoinVendor.PositionInfo position);
+    internal delegate void FillHandler(global::KuCoinVendor.FillInfo fill);
+    internal delegate void FundingHandler(global::KuCoinVendor.Futures.KuCoinSymbol symbol, System.DateTime time, IFundingInfo funding);
+    internal delegate void BestQuoteHandler(global::KuCoinVendor.Futures.KuCoinSymbol symbol, IBestQuote quote);
 }

@@ -1,4 +1,6 @@
 using KuCoinVendor.Api.Common;
+using OrderType = KuCoinVendor.Internal.OrderKind;
+using OrderChangeType = KuCoinVendor.Internal.OrderEventType;
 using System;
 using Newtonsoft.Json;
 namespace KuCoinVendor.Api.Models

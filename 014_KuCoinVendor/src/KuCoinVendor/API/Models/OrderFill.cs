@@ -1,5 +1,6 @@
 using Newtonsoft.Json;
 using KuCoinVendor.Api.Common;
+using OrderSide = KuCoinVendor.Internal.SideCode;
 using System;
 namespace KuCoinVendor.Api.Models
 {

@@ -1,0 +1,19 @@
+namespace KuCoinVendor
+{
+    // Types that only the delegates and interfaces of the part's Internal/CJ.cs name (an order, book level, symbol
+    // details, trade, position, fill and index symbol of an older client generation); nothing in the build creates,
+    // raises or reads them, so they hold nothing.
+    internal class OrderInfo { }
+    internal class BookLevel { }
+    internal class SymbolDetails { }
+    internal class TradeInfo { }
+    internal class PositionInfo { }
+    internal class FillInfo { }
+    internal class IndexSymbol { }
+}
+
+namespace KuCoinVendor.Internal
+{
+    /// <summary>The user event CJ.cs's UserEventHandler hands on; nothing raises it.</summary>
+    internal interface IUserEvent { }
+}
