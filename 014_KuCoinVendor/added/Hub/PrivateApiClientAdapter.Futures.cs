@@ -1,6 +1,7 @@
 namespace KuCoinVendor.Hub
 {
     using System;
+    using SpotOrder = global::KuCoinVendor.Spot.SpotOrder;
     using System.Collections.Concurrent;
     using System.Collections.Generic;
     using System.Globalization;
@@ -53,11 +54,11 @@ namespace KuCoinVendor.Hub
             foreach (var p in (loaded ?? []).Where(p => p.IsOpen))
                 this.positions[p.PositionId] = p;
 
-            var page = this.futuresRest.Get<납.납냎<SpotOrderInfo>>("/api/v1/orders?status=active", token, out error);
+            var page = this.futuresRest.Get<납.납냎<SpotOrder>>("/api/v1/orders?status=active", token, out error);
             if (!string.IsNullOrEmpty(error))
                 return ConnectionResult.CreateFail(error);
             foreach (var order in page?.Items ?? [])
-                this.openOrders[order.Id] = this.CreateOpenOrder(order);
+                this.openOrders[order.OrderId] = this.CreateOpenOrder(order);
 
             var crossRates = new CrossRateCache();
             foreach (var currency in this.Contracts.Values.Select(c => c.IsInverse ? c.BaseCurrency : c.QuoteCurrency).Distinct())

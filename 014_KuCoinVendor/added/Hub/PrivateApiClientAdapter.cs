@@ -1,6 +1,7 @@
 namespace KuCoinVendor.Hub
 {
     using System;
+    using SpotOrder = global::KuCoinVendor.Spot.SpotOrder;
     using MarketKind = global::KuCoinVendor.Internal.MarketKind;
     using System.Collections.Concurrent;
     using System.Collections.Generic;
@@ -57,11 +58,11 @@ namespace KuCoinVendor.Hub
             if (result.State != ConnectionState.Connected)
                 return result;
 
-            var page = this.privateRest.Get<납.납냎<SpotOrderInfo>>("/api/v1/orders?status=active", token, out error);
+            var page = this.privateRest.Get<납.납냎<SpotOrder>>("/api/v1/orders?status=active", token, out error);
             if (!string.IsNullOrEmpty(error))
                 return ConnectionResult.CreateFail(error);
             foreach (var order in page?.Items ?? [])
-                this.openOrders[order.Id] = this.CreateOpenOrder(order);
+                this.openOrders[order.OrderId] = this.CreateOpenOrder(order);
 
             error = this.ConnectPrivateFeed(token);
             return string.IsNullOrEmpty(error) ? this.ConnectFutures(result, token) : ConnectionResult.CreateFail(error);
@@ -88,18 +89,19 @@ namespace KuCoinVendor.Hub
 
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token) => this.openOrders.Values.ToList();
 
-        private MessageOpenOrder CreateOpenOrder(SpotOrderInfo order) => new(order.Symbol)
+        /// <summary>A working order of /api/v1/orders (spot or futures), the part's SpotOrder (createdAt in milliseconds).</summary>
+        private MessageOpenOrder CreateOpenOrder(SpotOrder order) => new(order.Symbol)
         {
-            OrderId = order.Id,
+            OrderId = order.OrderId,
             AccountId = this.AccountId,
-            Side = order.Side == "sell" ? Side.Sell : Side.Buy,
-            OrderTypeId = order.Type == "market" ? OrderType.Market : OrderType.Limit,
-            Price = order.Price,
-            TotalQuantity = order.Size,
-            FilledQuantity = order.DealSize,
+            Side = order.Side == KuCoinOrderSide.Sell ? Side.Sell : Side.Buy,
+            OrderTypeId = order.OrderType == KuCoinOrderType.Market ? OrderType.Market : OrderType.Limit,
+            Price = order.Price.GetValueOrDefault(),
+            TotalQuantity = order.Size.GetValueOrDefault(),
+            FilledQuantity = order.DealSize.GetValueOrDefault(),
             TimeInForce = TimeInForce.GTC,
             Status = order.DealSize > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened,
-            LastUpdateTime = DateTimeOffset.FromUnixTimeMilliseconds(order.CreatedAt).UtcDateTime
+            LastUpdateTime = order.CreatedAt
         };
 
         public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
@@ -134,15 +136,15 @@ namespace KuCoinVendor.Hub
             if (this.finishedOrders.ContainsKey(placed.OrderId))
                 return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);
             // The feed's "open" may have come first; it is not overwritten.
-            var open = this.openOrders.GetOrAdd(placed.OrderId, _ => this.CreateOpenOrder(new SpotOrderInfo
+            var open = this.openOrders.GetOrAdd(placed.OrderId, _ => this.CreateOpenOrder(new SpotOrder
             {
-                Id = placed.OrderId,
+                냾냟 = placed.OrderId,
                 Symbol = parameters.SymbolId,
-                Side = side,
-                Type = type,
+                Side = side == "sell" ? KuCoinOrderSide.Sell : KuCoinOrderSide.Buy,
+                냾넑 = type == "market" ? KuCoinOrderType.Market : KuCoinOrderType.Limit,
                 Price = market ? double.NaN : parameters.Price,
                 Size = size,
-                CreatedAt = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+                냾낻 = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
             }));
             this.PushMessage(open);
             return TradingOperationResult.CreateSuccess(parameters.RequestId, placed.OrderId);

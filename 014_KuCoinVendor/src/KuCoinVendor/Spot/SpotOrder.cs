@@ -4,6 +4,9 @@ using Newtonsoft.Json;
 
 namespace KuCoinVendor.Spot;
 
+using global::KuCoinVendor.Internal;
+using OrderBase = 납.납냵;
+
 internal class SpotOrder : OrderBase
 {
     /// <summary>
