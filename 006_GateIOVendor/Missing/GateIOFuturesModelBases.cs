@@ -33,3 +33,11 @@ namespace GateIOVendor.API.REST.Models
     {
     }
 }
+
+namespace GateIOVendor.API.Websocket.Models
+{
+    /// <summary>One channel request of the part's GateIOChannelRequests; nothing builds one, so it holds nothing.</summary>
+    internal class GateIOChannelRequest
+    {
+    }
+}

@@ -74,7 +74,7 @@ namespace GateIOVendor
                         this.PushMessage(this.CreateFuturesTrade(t, market));
                     break;
                 case GateIOWebsocketChannels.FuturesPositions:
-                    foreach (var p in items)
+                    foreach (var p in items.Select(i => i.ToObject<GateIOFuturesPosition>()))
                     {
                         var position = this.CreatePosition(p, market);
                         this.PushMessage(position.Quantity == 0 ? new MessageClosePosition { PositionId = position.PositionId } : position);
@@ -82,18 +82,20 @@ namespace GateIOVendor
 
                     break;
                 case GateIOWebsocketChannels.SpotBalances:
-                    foreach (var b in items)
-                        this.OnBalance(this.SpotBalance((string)b["currency"], D(b["available"]), D(b["freeze"])));
+                    // The spot push's fields (total, available, freeze) are the part's GateIOFuturesAssetChannelData.
+                    foreach (var b in items.Select(i => i.ToObject<GateIOFuturesAssetChannelData>()))
+                        this.OnBalance(this.SpotBalance(b.Asset, b.Available, b.Freeze));
                     break;
                 case GateIOWebsocketChannels.FuturesBalances:
-                    foreach (var b in items)
+                    // The futures push's fields (balance, change, currency) are the part's GateIOSpotUserBalanceWS.
+                    foreach (var b in items.Select(i => i.ToObject<GateIOSpotUserBalanceWS>()))
                     {
                         // The push holds the new balance only: the reserved part and the unrealised profit stay as last known.
-                        string account = this.FuturesAccountId(market), asset = ((string)b["currency"] ?? market).ToUpperInvariant();
+                        string account = this.FuturesAccountId(market), asset = b.Asset;
                         MessageCryptoAssetBalances last;
                         lock (this.balances)
                             last = this.balances.FirstOrDefault(x => x.AccountId == account && x.AssetId == asset);
-                        double total = D(b["balance"]), reserved = last?.ReservedBalance ?? 0;
+                        double total = b.Balance, reserved = last?.ReservedBalance ?? 0;
                         this.OnBalance(new MessageCryptoAssetBalances { AccountId = account, AssetId = asset, TotalBalance = total, AvailableBalance = total - reserved, ReservedBalance = reserved, Equity = total + (last == null ? 0 : last.Equity - last.TotalBalance) });
                     }
 
@@ -173,20 +175,20 @@ namespace GateIOVendor
             };
         }
 
-        /// <summary>A contract's position (one per contract): signed size in contracts, entry and liquidation price.</summary>
-        private MessageOpenPosition CreatePosition(JObject p, string settle)
+        /// <summary>A contract's position (one per contract), the part's GateIOFuturesPosition: signed size in contracts,
+        /// entry and liquidation price.</summary>
+        private MessageOpenPosition CreatePosition(GateIOFuturesPosition p, string settle)
         {
-            double size = D(p["size"]);
-            string symbolId = ContractId((string)p["contract"], settle);
+            string symbolId = ContractId(p.Contract, settle);
             return new MessageOpenPosition(symbolId)
             {
                 PositionId = symbolId,
                 AccountId = this.FuturesAccountId(settle),
-                Side = size < 0 ? Side.Sell : Side.Buy,
-                Quantity = Math.Abs(size),
-                OpenPrice = D(p["entry_price"]),
-                LiquidationPrice = p["liq_price"] != null ? D(p["liq_price"]) : double.NaN,
-                OpenTime = DateTimeOffset.FromUnixTimeSeconds((long)D(p["open_time"])).UtcDateTime
+                Side = p.Side,
+                Quantity = Math.Abs(p.Size),
+                OpenPrice = p.EntryPrice,
+                LiquidationPrice = p.LiqPrice,
+                OpenTime = p.OpenTime
             };
         }
 
@@ -196,7 +198,7 @@ namespace GateIOVendor
             foreach (var settle in this.Settles)
             {
                 var rows = this.Client.Get($"/futures/{settle}/positions", null, token, out _);
-                foreach (var p in (rows ?? new JArray()).OfType<JObject>().Where(p => D(p["size"]) != 0))
+                foreach (var p in (rows ?? new JArray()).OfType<JObject>().Select(p => p.ToObject<GateIOFuturesPosition>()).Where(p => p.Size != 0))
                     result.Add(this.CreatePosition(p, settle));
             }
 

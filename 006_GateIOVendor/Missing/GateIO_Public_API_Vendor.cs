@@ -7,6 +7,7 @@ namespace GateIOVendor
     using System.Linq;
     using System.Threading;
     using global::GateIOVendor.API.Websocket;
+    using global::GateIOVendor.API.Websocket.Models;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
@@ -234,7 +235,8 @@ namespace GateIOVendor
             {
                 case GateIOWebsocketChannels.SpotBookTicker:
                 case GateIOWebsocketChannels.FuturesBookTicker:
-                    this.PushMessage(new Quote(Id((string)result["s"]), D(result["b"]), D(result["B"]), D(result["a"]), D(result["A"]), FromMs((long)result["t"])));
+                    var ticker = result.ToObject<GateIOBookTicker>();
+                    this.PushMessage(new Quote(Id(ticker.InstrumentId), ticker.Bid, ticker.BidAmount, ticker.Ask, ticker.AskAmount, ticker.Time));
                     break;
                 case GateIOWebsocketChannels.SpotTickers:
                 case GateIOWebsocketChannels.FuturesTickers:

@@ -46,7 +46,7 @@ namespace GateIOVendor.API.Websocket.Models
         /// <summary>
         /// Builds the platform's instrument id from the contract name under the futures type.
         /// </summary>
-        public string InstrumentId => GateIOInstrumentList.GetInstrumentId(GateIOInstrumentType.Futures, Contract);
+        public string InstrumentId => OrderProcessor.GetInstrumentId(GateIOInstrumentType.Futures, Contract);
     }
 
     internal class GateIOSpotUserBalanceWS

@@ -202,7 +202,7 @@ namespace GateIOVendor.API.Websocket.Models
         /// Derived from Contract on each read with the futures instrument type, matching how
         /// futures trades build their instrument id.
         /// </summary>
-        public string InstrumentId => GateIOInstrumentHelper.GetInstrumentId(GateIOInstrumentType.Futures, Contract);
+        public string InstrumentId => OrderProcessor.GetInstrumentId(GateIOInstrumentType.Futures, Contract);
 
         /// <summary>
         /// Sign of Size gives the side, e.g. 5 is Buy and -5 is Sell. A flat position with Size 0
