@@ -4,8 +4,10 @@ namespace GateIOVendor
     using System.Collections.Concurrent;
     using System.Collections.Generic;
     using System.Diagnostics;
+    using System.Globalization;
     using System.Linq;
     using System.Threading;
+    using global::GateIOVendor.API.REST.Models;
     using global::GateIOVendor.API.Websocket;
     using global::GateIOVendor.API.Websocket.Models;
     using Newtonsoft.Json.Linq;
@@ -281,18 +283,14 @@ namespace GateIOVendor
                 case GateIOWebsocketChannels.SpotOrderBook:
                 case GateIOWebsocketChannels.FuturesOrderBook:
                 {
+                    // The part's GateIOOrderBookUpdateResponse: spot levels are [price, amount], futures levels {p, s}.
+                    var book = result.ToObject<GateIOOrderBookUpdateResponse>();
                     string symbol = Id((string)(result["s"] ?? result["contract"]));
-                    var time = FromMs((long)result["t"]);
-                    var dom = new DOMQuote(symbol, time);
-                    // Spot levels are [price, amount]; futures levels are {p, s}.
-                    foreach (var (side, list) in new[] { (QuotePriceType.Bid, dom.Bids), (QuotePriceType.Ask, dom.Asks) })
+                    var dom = new DOMQuote(symbol, book.Time);
+                    foreach (var (side, list, levels) in new[] { (QuotePriceType.Bid, dom.Bids, book.Bids), (QuotePriceType.Ask, dom.Asks, book.Asks) })
                     {
-                        foreach (var row in (JArray)result[side == QuotePriceType.Bid ? "bids" : "asks"])
-                        {
-                            var price = row is JArray ? row[0] : row["p"];
-                            var size = row is JArray ? row[1] : row["s"];
-                            list.Add(new Level2Quote(side, symbol, price.ToString(), D(price), D(size), time));
-                        }
+                        foreach (var level in levels ?? new GateIOOrderBookLevelItem[0])
+                            list.Add(new Level2Quote(side, symbol, level.Price.ToString(CultureInfo.InvariantCulture), level.Price, level.Size, book.Time));
                     }
 
                     this.PushMessage(dom);

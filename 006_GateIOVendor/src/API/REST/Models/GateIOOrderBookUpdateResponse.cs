@@ -22,8 +22,8 @@ namespace GateIOVendor.API.REST.Models
             {
                 // An empty or missing "s" is taken as a futures update, so a spot message without
                 // "s" would get a futures instrument id.
-                if (string.IsNullOrEmpty(s)) return GateIOSymbolHelper.CreateInstrumentId(API.GateIOInstrumentType.Futures, contract);
-                return GateIOSymbolHelper.CreateInstrumentId(API.GateIOInstrumentType.Spot, s);
+                if (string.IsNullOrEmpty(s)) return OrderProcessor.GetInstrumentId(API.GateIOInstrumentType.Futures, contract);
+                return OrderProcessor.GetInstrumentId(API.GateIOInstrumentType.Spot, s);
             }  
         }
 
