@@ -41,7 +41,7 @@ namespace GateIOVendor
 
             foreach (var settle in this.Settles)
             {
-                var names = this.Contracts.Values.Where(c => c.Settle == settle).Select(c => (string)c.Contract["name"]).ToArray();
+                var names = this.Contracts.Values.Where(c => c.Settle == settle).Select(c => c.Contract.Name).ToArray();
                 if (!this.streams.TryGetValue(settle, out var stream) || names.Length == 0 || string.IsNullOrEmpty(this.UserId))
                     continue;
                 var payload = new[] { this.UserId }.Concat(names).ToArray();

@@ -198,7 +198,7 @@ namespace GateIOVendor
                 // Futures: whole contracts, negative size sells; price "0" with ioc is a market order.
                 var body = new Dictionary<string, object>
                 {
-                    ["contract"] = (string)contract.Contract["name"],
+                    ["contract"] = contract.Contract.Name,
                     ["size"] = (long)(parameters.Side == Side.Sell ? -parameters.Quantity : parameters.Quantity),
                     ["price"] = market ? "0" : Text(parameters.Price),
                     ["tif"] = tif
@@ -269,7 +269,7 @@ namespace GateIOVendor
             long size = (long)(double.IsNaN(parameters.CloseQuantity) ? position.Quantity : parameters.CloseQuantity);
             var body = new Dictionary<string, object>
             {
-                ["contract"] = (string)contract.Contract["name"], ["size"] = position.Side == Side.Buy ? -size : size, ["price"] = "0", ["tif"] = "ioc", ["reduce_only"] = true
+                ["contract"] = contract.Contract.Name, ["size"] = position.Side == Side.Buy ? -size : size, ["price"] = "0", ["tif"] = "ioc", ["reduce_only"] = true
             };
             var placed = this.Client.Post($"/futures/{contract.Settle}/orders", body, parameters.CancellationToken, out var error);
             return error != null ? TradingOperationResult.CreateError(parameters.RequestId, error) : TradingOperationResult.CreateSuccess(parameters.RequestId, placed.ToObject<GateIOOrderIdResponse>().Id);

@@ -25,8 +25,8 @@ namespace GateIOVendor
     {
         internal const string ExchangeId = "Gate.io";
         protected readonly GateIO_Public_API_Client Client;
-        protected readonly ConcurrentDictionary<string, JObject> SpotPairs = new();
-        protected readonly ConcurrentDictionary<string, (string Settle, JObject Contract)> Contracts = new();
+        protected readonly ConcurrentDictionary<string, GateIOSpotSymbol> SpotPairs = new();
+        protected readonly ConcurrentDictionary<string, (string Settle, GateIOFuturesContract Contract)> Contracts = new();
         protected readonly ConcurrentDictionary<string, GateIOStream> streams = new();
         private readonly ConcurrentDictionary<string, int> subscriptions = new();
 
@@ -43,8 +43,8 @@ namespace GateIOVendor
                 var pairs = this.Client.Get("/spot/currency_pairs", null, token, out var error);
                 if (error != null)
                     return ConnectionResult.CreateFail(error);
-                foreach (var p in pairs.OfType<JObject>().Where(p => (string)p["trade_status"] != "untradable"))
-                    this.SpotPairs[(string)p["id"]] = p;
+                foreach (var p in pairs.ToObject<GateIOSpotSymbol[]>().Where(p => p.TradeStatus != GateIOTradeStatus.untradable))
+                    this.SpotPairs[p.Name] = p;
                 if (!this.OpenStream("spot", this.Settings.SpotWebsocketEndpoint, token, out error))
                     return ConnectionResult.CreateFail(error);
             }
@@ -56,8 +56,8 @@ namespace GateIOVendor
                 var contracts = this.Client.Get($"/futures/{settle}/contracts", null, token, out var error);
                 if (error != null)
                     return ConnectionResult.CreateFail(error);
-                foreach (var c in contracts.OfType<JObject>().Where(c => !(bool?)c["in_delisting"] ?? true))
-                    this.Contracts[ContractId((string)c["name"], settle)] = (settle, c);
+                foreach (var c in contracts.ToObject<GateIOFuturesContract[]>().Where(c => !c.InDelisting))
+                    this.Contracts[ContractId(c.Name, settle)] = (settle, c);
                 if (!this.OpenStream(settle, url, token, out error))
                     return ConnectionResult.CreateFail(error);
             }
@@ -106,28 +106,29 @@ namespace GateIOVendor
             => new List<MessageExchange> { new() { Id = ExchangeId, ExchangeName = ExchangeId } };
 
         public override IList<MessageAsset> GetAssets(CancellationToken token)
-            => this.SpotPairs.Values.SelectMany(p => new[] { (string)p["base"], (string)p["quote"] })
-                .Concat(this.Contracts.Values.SelectMany(c => ((string)c.Contract["name"]).Split('_')))
+            => this.SpotPairs.Values.SelectMany(p => new[] { p.Base, p.Quote })
+                .Concat(this.Contracts.Values.SelectMany(c => new[] { c.Contract.BaseCurrencyAssetID, c.Contract.QuotingCurrencyAssetID }))
                 .Distinct().Select(a => new MessageAsset { Id = a, Name = a, MinimumChange = 1e-8 }).ToList<MessageAsset>();
 
         public override IList<MessageSymbol> GetSymbols(CancellationToken token)
             => this.SpotPairs.Values.Select(this.CreateSpotSymbol).Concat(this.Contracts.Select(c => this.CreateContractSymbol(c.Key, c.Value.Contract))).ToList();
 
-        private MessageSymbol CreateSpotSymbol(JObject p)
+        /// <summary>A currency pair, the part's GateIOSpotSymbol.</summary>
+        private MessageSymbol CreateSpotSymbol(GateIOSpotSymbol p)
         {
             // precision and amount_precision are decimal places of price and amount.
-            double tick = Math.Pow(10, -((int?)p["precision"] ?? 8));
-            double step = Math.Pow(10, -((int?)p["amount_precision"] ?? 8));
-            return new MessageSymbol((string)p["id"])
+            double tick = Math.Pow(10, -p.Precision);
+            double step = Math.Pow(10, -p.AmountPrecision);
+            return new MessageSymbol(p.Name)
             {
-                Name = (string)p["id"],
-                Description = p["base"] + "/" + p["quote"],
+                Name = p.Name,
+                Description = p.Base + "/" + p.Quote,
                 SymbolType = SymbolType.Crypto,
                 ExchangeId = ExchangeId,
                 HistoryType = HistoryType.Last,
-                ProductAssetId = (string)p["base"],
-                QuotingCurrencyAssetID = (string)p["quote"],
-                MinLot = p["min_base_amount"] != null ? D(p["min_base_amount"]) : step,
+                ProductAssetId = p.Base,
+                QuotingCurrencyAssetID = p.Quote,
+                MinLot = p.MinBaseAmount > 0 ? p.MinBaseAmount : step,
                 MaxLot = double.MaxValue,
                 LotStep = step,
                 TickSize = tick,
@@ -137,11 +138,11 @@ namespace GateIOVendor
 
         internal static string ContractId(string name, string settle) => name + "." + settle;
 
-        private MessageSymbol CreateContractSymbol(string id, JObject c)
+        /// <summary>A perpetual contract, the part's GateIOFuturesContract.</summary>
+        private MessageSymbol CreateContractSymbol(string id, GateIOFuturesContract c)
         {
-            string name = (string)c["name"];
-            var parts = name.Split('_');
-            double tick = D(c["order_price_round"]);
+            string name = c.Name;
+            double tick = c.OrderPriceRound;
             return new MessageSymbol(id)
             {
                 Name = name,
@@ -149,12 +150,12 @@ namespace GateIOVendor
                 SymbolType = SymbolType.Swap,
                 ExchangeId = ExchangeId,
                 HistoryType = HistoryType.Last,
-                ProductAssetId = parts[0],
-                QuotingCurrencyAssetID = parts.Length > 1 ? parts[1] : parts[0],
+                ProductAssetId = c.BaseCurrencyAssetID,
+                QuotingCurrencyAssetID = c.QuotingCurrencyAssetID,
                 // Futures amounts are whole contracts of quanto_multiplier base units each.
-                LotSize = D(c["quanto_multiplier"]) is var m && m > 0 ? m : 1,
-                MinLot = c["order_size_min"] != null ? D(c["order_size_min"]) : 1,
-                MaxLot = c["order_size_max"] != null ? D(c["order_size_max"]) : double.MaxValue,
+                LotSize = c.QuantoMultiplier > 0 ? c.QuantoMultiplier : 1,
+                MinLot = c.OrderSizeMin > 0 ? c.OrderSizeMin : 1,
+                MaxLot = c.OrderSizeMax > 0 ? c.OrderSizeMax : double.MaxValue,
                 LotStep = 1,
                 TickSize = tick,
                 VariableTickList = new List<VariableTick> { new(tick) }
@@ -205,7 +206,7 @@ namespace GateIOVendor
             if (this.Contracts.TryGetValue(id, out var c))
             {
                 this.streams.TryGetValue(c.Settle, out var fs);
-                id = (string)c.Contract["name"];
+                id = c.Contract.Name;
                 return p.SubscribeType switch
                 {
                     SubscribeQuoteType.Level1 => (fs, GateIOWebsocketChannels.FuturesBookTicker, new[] { id }),
@@ -326,7 +327,7 @@ namespace GateIOVendor
             long from = new DateTimeOffset(fromTime).ToUnixTimeSeconds(), to = new DateTimeOffset(toTime).ToUnixTimeSeconds();
             bool futures = this.Contracts.TryGetValue(id, out var contract);
             if (futures)
-                id = (string)contract.Contract["name"];
+                id = contract.Contract.Name;
 
             if (requestParameters.Aggregation is HistoryAggregationTime time)
             {
