@@ -337,14 +337,10 @@ namespace GateIOVendor
                 var rows = futures
                     ? this.Client.Get($"/futures/{contract.Settle}/candlesticks", $"contract={id}&interval={interval}&from={from}&to={to}", token, out _)
                     : this.Client.Get("/spot/candlesticks", $"currency_pair={id}&interval={interval}&from={from}&to={to}", token, out _);
-                foreach (var r in rows ?? new JArray())
-                {
-                    // Spot rows: [time, quote volume, close, high, low, open, base volume, finished]; futures: {t, v, c, h, l, o}.
-                    var bar = r is JArray
-                        ? new HistoryItemBar { TicksLeft = FromMs((long)D(r[0]) * 1000).Ticks, Open = D(r[5]), High = D(r[3]), Low = D(r[4]), Close = D(r[2]), Volume = D(r[6]), QuoteAssetVolume = D(r[1]) }
-                        : new HistoryItemBar { TicksLeft = FromMs((long)D(r["t"]) * 1000).Ticks, Open = D(r["o"]), High = D(r["h"]), Low = D(r["l"]), Close = D(r["c"]), Volume = D(r["v"]) };
-                    items.Add(bar);
-                }
+                // The part's GateIOCandleItem: spot rows [time, quote volume, close, high, low, open, base volume, finished];
+                // futures {t, v, c, h, l, o, sum}.
+                foreach (var c in (rows ?? new JArray()).ToObject<GateIOCandleItem[]>())
+                    items.Add(new HistoryItemBar { TicksLeft = c.Time.Ticks, Open = c.Open, High = c.High, Low = c.Low, Close = c.Close, Volume = c.Volume ?? 0, QuoteAssetVolume = c.QuoteCurrencyVolume ?? 0 });
             }
             else if (requestParameters.Aggregation is HistoryAggregationTick)
             {
