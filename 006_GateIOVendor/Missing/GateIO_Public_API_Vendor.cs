@@ -244,19 +244,17 @@ namespace GateIOVendor
                 case GateIOWebsocketChannels.SpotTickers:
                 case GateIOWebsocketChannels.FuturesTickers:
                     // The day bar, as the part's market vendor makes it: bid and ask only from a spot ticker, a contract's
-                    // funding rate where it has one. Spot sends one ticker, futures a list.
-                    foreach (var t in result is JArray list ? list.OfType<JObject>() : new[] { (JObject)result })
+                    // funding rate where it has one. Spot sends one ticker, futures a list (the part's GateIOTicker).
+                    foreach (var t in (result is JArray list ? list.OfType<JObject>() : new[] { (JObject)result }).Select(t => t.ToObject<GateIOTicker>()))
                     {
-                        bool spot = market == "spot";
-                        var bar = new DayBar(Id((string)(t["currency_pair"] ?? t["contract"])), DateTimeOffset.FromUnixTimeSeconds((long)message["time"]).UtcDateTime)
+                        var bar = new DayBar(Id(t.InstrumentId), DateTimeOffset.FromUnixTimeSeconds((long)message["time"]).UtcDateTime)
                         {
-                            Last = D(t["last"]), High = D(t["high_24h"]), Low = D(t["low_24h"]), ChangePercentage = D(t["change_percentage"]),
-                            Volume = D(t[spot ? "base_volume" : "volume_24h_base"]), QuoteAssetVolume = D(t[spot ? "quote_volume" : "volume_24h_quote"])
+                            Last = t.Last, High = t.High24h, Low = t.Low_24h, ChangePercentage = t.ChangePercentage, Volume = t.BaseVolume, QuoteAssetVolume = t.QuoteVolume
                         };
-                        if (spot)
-                            (bar.Ask, bar.Bid) = (D(t["lowest_ask"]), D(t["highest_bid"]));
-                        else if (t["funding_rate"] != null)
-                            bar.FundingRate = D(t["funding_rate"]);
+                        if (market == "spot")
+                            (bar.Ask, bar.Bid) = (t.LowestAsk, t.HighestBid);
+                        else if (t.FundingRate != null)
+                            bar.FundingRate = t.FundingRate.Value;
                         this.PushMessage(bar);
                     }
 
