@@ -1,5 +1,16 @@
 namespace GateIOVendor.API.REST.JsonConverters
 {
+    /// <summary>The base of the written converters of the part's models: they read the exchange's JSON, none writes.</summary>
+    internal abstract class ReadingConverter : Newtonsoft.Json.JsonConverter
+    {
+        public override bool CanWrite => false;
+
+        public override void WriteJson(Newtonsoft.Json.JsonWriter writer, object value, Newtonsoft.Json.JsonSerializer serializer) => throw new System.NotSupportedException();
+    }
+}
+
+namespace GateIOVendor.API.REST.JsonConverters
+{
     using System;
     using System.Globalization;
     using global::GateIOVendor.API.REST.Models;
@@ -10,7 +21,7 @@ namespace GateIOVendor.API.REST.JsonConverters
     /// The converter GateIOFuturesContract names for its leverage limits, which the exchange sends as texts: a number or
     /// a number's text is read as it is; a text that is no number, or none, gives 0.
     /// </summary>
-    internal class JsonStringToIntOrDefaultConverter : JsonConverter
+    internal class JsonStringToIntOrDefaultConverter : ReadingConverter
     {
         public override bool CanConvert(Type objectType) => objectType == typeof(int);
 
@@ -21,26 +32,18 @@ namespace GateIOVendor.API.REST.JsonConverters
                 return (int)token.Value<double>();
             return token.Type == JTokenType.String && double.TryParse((string)token, NumberStyles.Float, CultureInfo.InvariantCulture, out var value) ? (int)value : 0;
         }
-
-        public override bool CanWrite => false;
-
-        public override void WriteJson(JsonWriter writer, object value, JsonSerializer serializer) => throw new NotSupportedException();
     }
 
     /// <summary>
     /// The converter GateIOSpotSymbol names for a pair's trade_status (tradable, buyable, sellable, untradable); a status
     /// the enum doesn't hold is read as untradable.
     /// </summary>
-    internal class JsonGateIOTradeStatusConverter : JsonConverter
+    internal class JsonGateIOTradeStatusConverter : ReadingConverter
     {
         public override bool CanConvert(Type objectType) => objectType == typeof(GateIOTradeStatus);
 
         public override object ReadJson(JsonReader reader, Type objectType, object existingValue, JsonSerializer serializer)
             => Enum.TryParse<GateIOTradeStatus>(JToken.Load(reader).ToString(), true, out var status) ? status : GateIOTradeStatus.untradable;
-
-        public override bool CanWrite => false;
-
-        public override void WriteJson(JsonWriter writer, object value, JsonSerializer serializer) => throw new NotSupportedException();
     }
 }
 

@@ -1,17 +1,17 @@
 namespace GateIOVendor.API.REST.JsonConverters
 {
     using System;
-    using System.Globalization;
     using global::GateIOVendor.API.REST.Models;
     using Newtonsoft.Json;
     using Newtonsoft.Json.Linq;
+    using static global::GateIOVendor.GateIO_Public_API_Client;
 
     /// <summary>
     /// The converter the part's GateIOCandleItem names: the exchange sends a spot candle as the row [time (seconds),
     /// quote volume, close, high, low, open, base volume, finished] and a futures candle as {t, v (contracts), c, h, l,
     /// o, sum (quote volume)}, each figure a number or a number's text.
     /// </summary>
-    internal class JsonCandleItemConverter : JsonConverter
+    internal class JsonCandleItemConverter : ReadingConverter
     {
         public override bool CanConvert(Type objectType) => objectType == typeof(GateIOCandleItem);
 
@@ -22,34 +22,28 @@ namespace GateIOVendor.API.REST.JsonConverters
             {
                 return new GateIOCandleItem
                 {
-                    Time = DateTimeOffset.FromUnixTimeSeconds((long)Number(row[0])).UtcDateTime,
-                    QuoteCurrencyVolume = Number(row[1]),
-                    Close = Number(row[2]),
-                    High = Number(row[3]),
-                    Low = Number(row[4]),
-                    Open = Number(row[5]),
-                    Volume = Number(row[6]),
-                    CurrencyVolume = Number(row[6])
+                    Time = DateTimeOffset.FromUnixTimeSeconds((long)D(row[0])).UtcDateTime,
+                    QuoteCurrencyVolume = D(row[1]),
+                    Close = D(row[2]),
+                    High = D(row[3]),
+                    Low = D(row[4]),
+                    Open = D(row[5]),
+                    Volume = D(row[6]),
+                    CurrencyVolume = D(row[6])
                 };
             }
 
             return new GateIOCandleItem
             {
-                Time = DateTimeOffset.FromUnixTimeSeconds((long)Number(token["t"])).UtcDateTime,
-                Volume = Number(token["v"]),
-                Close = Number(token["c"]),
-                High = Number(token["h"]),
-                Low = Number(token["l"]),
-                Open = Number(token["o"]),
-                QuoteCurrencyVolume = token["sum"] != null ? Number(token["sum"]) : null
+                Time = DateTimeOffset.FromUnixTimeSeconds((long)D(token["t"])).UtcDateTime,
+                Volume = D(token["v"]),
+                Close = D(token["c"]),
+                High = D(token["h"]),
+                Low = D(token["l"]),
+                Open = D(token["o"]),
+                QuoteCurrencyVolume = token["sum"] != null ? D(token["sum"]) : null
             };
         }
-
-        private static double Number(JToken token) => token == null || token.Type == JTokenType.Null ? 0 : double.Parse(token.ToString(), NumberStyles.Float, CultureInfo.InvariantCulture);
-
-        public override bool CanWrite => false;
-
-        public override void WriteJson(JsonWriter writer, object value, JsonSerializer serializer) => throw new NotSupportedException();
     }
 }
 

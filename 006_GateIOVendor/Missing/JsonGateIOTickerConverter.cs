@@ -1,10 +1,10 @@
 namespace GateIOVendor.API.REST.JsonConverters
 {
     using System;
-    using System.Globalization;
     using global::GateIOVendor.API.REST.Models;
     using Newtonsoft.Json;
     using Newtonsoft.Json.Linq;
+    using static global::GateIOVendor.GateIO_Public_API_Client;
 
     /// <summary>
     /// The converter the part's GateIOTicker names: a spot ticker (currency_pair, lowest_ask, highest_bid, base_volume,
@@ -12,7 +12,7 @@ namespace GateIOVendor.API.REST.JsonConverters
     /// change_percentage, high_24h and low_24h; figures are numbers or numbers' texts. A ticker without funding_rate has
     /// none.
     /// </summary>
-    internal class JsonGateIOTickerConverter : JsonConverter
+    internal class JsonGateIOTickerConverter : ReadingConverter
     {
         public override bool CanConvert(Type objectType) => objectType == typeof(GateIOTicker);
 
@@ -22,23 +22,17 @@ namespace GateIOVendor.API.REST.JsonConverters
             return new GateIOTicker
             {
                 InstrumentId = (string)(t["currency_pair"] ?? t["contract"]),
-                Last = Number(t["last"]),
-                LowestAsk = Number(t["lowest_ask"]),
-                HighestBid = Number(t["highest_bid"]),
-                ChangePercentage = Number(t["change_percentage"]),
-                BaseVolume = Number(t["base_volume"] ?? t["volume_24h_base"]),
-                QuoteVolume = Number(t["quote_volume"] ?? t["volume_24h_quote"]),
-                High24h = Number(t["high_24h"]),
-                Low_24h = Number(t["low_24h"]),
-                FundingRate = t["funding_rate"] != null ? Number(t["funding_rate"]) : null
+                Last = D(t["last"]),
+                LowestAsk = D(t["lowest_ask"]),
+                HighestBid = D(t["highest_bid"]),
+                ChangePercentage = D(t["change_percentage"]),
+                BaseVolume = D(t["base_volume"] ?? t["volume_24h_base"]),
+                QuoteVolume = D(t["quote_volume"] ?? t["volume_24h_quote"]),
+                High24h = D(t["high_24h"]),
+                Low_24h = D(t["low_24h"]),
+                FundingRate = t["funding_rate"] != null ? D(t["funding_rate"]) : null
             };
         }
-
-        private static double Number(JToken token) => token == null || token.Type == JTokenType.Null ? 0 : double.Parse(token.ToString(), NumberStyles.Float, CultureInfo.InvariantCulture);
-
-        public override bool CanWrite => false;
-
-        public override void WriteJson(JsonWriter writer, object value, JsonSerializer serializer) => throw new NotSupportedException();
     }
 }
 
