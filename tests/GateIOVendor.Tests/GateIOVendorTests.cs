@@ -221,6 +221,31 @@ public sealed class GateIOFuturesTests
         Assert.False(sent.Open);
     }
 
+    // Branch: a contract's order book sends its levels as {p, s} objects (a pair's as [price, amount] rows).
+    [Fact]
+    public void ContractOrderBook_ReadsItsObjectLevels()
+    {
+        var contract = fixture.Public.BusinessObjects.GetSymbol("BTC_USDT.usdt");
+        DOMQuote book = null;
+        Level2Handler onBook = (_, _, d) => book = d;
+        contract.NewLevel2 += onBook;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesOrderBook, "BTC_USDT"), "the futures order book subscription");
+            fixture.Server.Publish(GateIOWebsocketChannels.FuturesOrderBook, "BTC_USDT", new JsonObject
+            {
+                ["t"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["contract"] = "BTC_USDT", ["id"] = 1,
+                ["bids"] = new JsonArray(new JsonObject { ["p"] = "39999.9", ["s"] = 12 }), ["asks"] = new JsonArray(new JsonObject { ["p"] = "40000.1", ["s"] = 8 })
+            });
+            fixture.WaitFor(() => book != null, "the futures book");
+            Assert.Equal((39999.9, 12d, 40000.1, 8d), (book.Bids.Single().Price, book.Bids.Single().Size, book.Asks.Single().Price, book.Asks.Single().Size));
+        }
+        finally
+        {
+            contract.NewLevel2 -= onBook;
+        }
+    }
+
     // Branch: a contract is amended in one PUT, its sell size kept negative (the exchange refuses a changed side).
     [Fact]
     public void ModifyOrder_AmendsAContractKeepingItsSide()
