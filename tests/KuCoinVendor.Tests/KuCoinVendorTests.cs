@@ -127,6 +127,31 @@ public sealed class KuCoinVendorTests
         Assert.Equal(rejectedBefore, fixture.Server.RejectedSignatures);
     }
 
+    // Job: working orders: an order resting at the exchange is a working order of a connection made later (/api/v1/orders).
+    [Fact]
+    public void WorkingOrdersAtTheExchange_AreLoadedOnConnect()
+    {
+        var btc = fixture.Private.BusinessObjects.GetSymbol("BTC-USDT");
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = btc, Account = fixture.Private.BusinessObjects.Accounts.Single(), Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 120, Quantity = 0.2, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) != null, "the order");
+        var later = BehindGuardKuCoinVendor.CreateConnection(fixture.Server.HttpUrl, string.Empty, KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        try
+        {
+            Assert.True(later.Connect().Success);
+            var order = later.Vendor.GetPendingOrders(CancellationToken.None).Single(o => o.OrderId == placed.OrderId);
+            Assert.Equal((Side.Sell, OrderType.Limit, 120d, 0.2), (order.Side, order.OrderTypeId, order.Price, order.TotalQuantity));
+        }
+        finally
+        {
+            later.Disconnect();
+            Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = Core.Instance.GetOrderById(placed.OrderId, fixture.Private.Id) });
+        }
+    }
+
     [Fact]
     public void WrongPassphraseIsRefusedWithTheExchangesMessage()
     {
