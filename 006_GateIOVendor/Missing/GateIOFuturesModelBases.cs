@@ -1,8 +1,10 @@
 namespace GateIOVendor.API
 {
     /// <summary>
-    /// The instrument id of the part's futures models (GateIOFuturesOrder, GateIOFuturesTrade): as the left-out
-    /// Utils/GateIOHelper.GetSymbolId builds it, a contract's name with the hidden futures suffix, a pair as it is.
+    /// The instrument id of the part's models (GateIOFuturesOrder, GateIOFuturesContract; the other models' calls of it
+    /// under the absent names GateIOInstrumentHelper, GateIOInstrumentList, GateIOSymbolHelper and GateIOHelper.GetSymbolInfo
+    /// are pointed here): as the left-out Utils/GateIOHelper.GetSymbolId builds it, a contract's name with the hidden
+    /// futures suffix, a pair as it is. The vendor's own ids are the contract's name and settle (ContractId).
     /// </summary>
     internal static class OrderProcessor
     {

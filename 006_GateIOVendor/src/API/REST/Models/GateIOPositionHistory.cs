@@ -46,7 +46,7 @@ namespace GateIOVendor.API.REST.Models
         /// <summary>
         /// Worked out again on every read from Contract as a futures symbol.
         /// </summary>
-        public string InstrumentId => GateIOHelper.GetSymbolInfo(GateIOInstrumentType.Futures, Contract);
+        public string InstrumentId => OrderProcessor.GetInstrumentId(GateIOInstrumentType.Futures, Contract);
         /// <summary>
         /// Seconds, not milliseconds: 1700000000 gives 2023-11-14 22:13:20 UTC.
         /// </summary>
