@@ -41,7 +41,7 @@ namespace GateIOVendor
 
             foreach (var settle in this.Settles)
             {
-                var names = this.Contracts.Values.Where(c => c.Settle == settle).Select(c => (string)c.Contract["name"]).ToArray();
+                var names = this.Contracts.Values.Where(c => c.Settle == settle).Select(c => c.Contract.Name).ToArray();
                 if (!this.streams.TryGetValue(settle, out var stream) || names.Length == 0 || string.IsNullOrEmpty(this.UserId))
                     continue;
                 var payload = new[] { this.UserId }.Concat(names).ToArray();
@@ -62,19 +62,19 @@ namespace GateIOVendor
                         this.OnOrder(this.CreateSpotOrder(o), o.Event == GateIOSpotOrderWebSocketResponseEvent.finish, o.FinishAs.ToString());
                     break;
                 case GateIOWebsocketChannels.FuturesOrders:
-                    foreach (var o in items)
-                        this.OnOrder(this.CreateFuturesOrder(o, market), (string)o["status"] == "finished", (string)o["finish_as"]);
+                    foreach (var o in items.Select(i => i.ToObject<GateIOFuturesOrder>()))
+                        this.OnOrder(this.CreateFuturesOrder(o, market), o.Status == GateIOFuturesOrderStatus.finished, o.FinishAs.ToString());
                     break;
                 case GateIOWebsocketChannels.SpotUserTrades:
                     foreach (var t in items)
                         this.PushMessage(this.CreateSpotTrade(t));
                     break;
                 case GateIOWebsocketChannels.FuturesUserTrades:
-                    foreach (var t in items)
+                    foreach (var t in items.Select(i => i.ToObject<GateIOFuturesTrade>()))
                         this.PushMessage(this.CreateFuturesTrade(t, market));
                     break;
                 case GateIOWebsocketChannels.FuturesPositions:
-                    foreach (var p in items)
+                    foreach (var p in items.Select(i => i.ToObject<GateIOFuturesPosition>()))
                     {
                         var position = this.CreatePosition(p, market);
                         this.PushMessage(position.Quantity == 0 ? new MessageClosePosition { PositionId = position.PositionId } : position);
@@ -82,18 +82,20 @@ namespace GateIOVendor
 
                     break;
                 case GateIOWebsocketChannels.SpotBalances:
-                    foreach (var b in items)
-                        this.OnBalance(this.SpotBalance((string)b["currency"], D(b["available"]), D(b["freeze"])));
+                    // The spot push's fields (total, available, freeze) are the part's GateIOFuturesAssetChannelData.
+                    foreach (var b in items.Select(i => i.ToObject<GateIOFuturesAssetChannelData>()))
+                        this.OnBalance(this.SpotBalance(b.Asset, b.Available, b.Freeze));
                     break;
                 case GateIOWebsocketChannels.FuturesBalances:
-                    foreach (var b in items)
+                    // The futures push's fields (balance, change, currency) are the part's GateIOSpotUserBalanceWS.
+                    foreach (var b in items.Select(i => i.ToObject<GateIOSpotUserBalanceWS>()))
                     {
                         // The push holds the new balance only: the reserved part and the unrealised profit stay as last known.
-                        string account = this.FuturesAccountId(market), asset = ((string)b["currency"] ?? market).ToUpperInvariant();
+                        string account = this.FuturesAccountId(market), asset = b.Asset;
                         MessageCryptoAssetBalances last;
                         lock (this.balances)
                             last = this.balances.FirstOrDefault(x => x.AccountId == account && x.AssetId == asset);
-                        double total = D(b["balance"]), reserved = last?.ReservedBalance ?? 0;
+                        double total = b.Balance, reserved = last?.ReservedBalance ?? 0;
                         this.OnBalance(new MessageCryptoAssetBalances { AccountId = account, AssetId = asset, TotalBalance = total, AvailableBalance = total - reserved, ReservedBalance = reserved, Equity = total + (last == null ? 0 : last.Equity - last.TotalBalance) });
                     }
 
@@ -153,40 +155,40 @@ namespace GateIOVendor
             Fee = new PnLItem { AssetID = t.FeeCurrency, Value = t.Fee ?? 0 }
         };
 
-        /// <summary>A futures fill: signed size in contracts (negative sells), fee in the settle currency.</summary>
-        private MessageTrade CreateFuturesTrade(JObject t, string settle)
+        /// <summary>A futures fill, the part's GateIOFuturesTrade: signed size in contracts (negative sells), fee in the settle
+        /// currency, its time in seconds (create_time).</summary>
+        private MessageTrade CreateFuturesTrade(GateIOFuturesTrade t, string settle)
         {
-            double size = D(t["size"]);
-            string symbolId = ContractId((string)t["contract"], settle);
+            string symbolId = ContractId(t.Contract, settle);
             return new MessageTrade(symbolId)
             {
-                TradeId = (string)t["id"],
+                TradeId = t.Id,
                 AccountId = this.FuturesAccountId(settle),
-                OrderId = (string)t["order_id"],
+                OrderId = t.OrderId,
                 PositionId = symbolId,
-                OrderTypeId = this.OrderTypeOf((string)t["order_id"]),
-                Side = size < 0 ? Side.Sell : Side.Buy,
-                Price = D(t["price"]),
-                Quantity = Math.Abs(size),
-                DateTime = DateTimeOffset.FromUnixTimeMilliseconds(t["create_time_ms"] != null ? (long)D(t["create_time_ms"]) : (long)(D(t["create_time"]) * 1000)).UtcDateTime,
-                Fee = new PnLItem { AssetID = settle.ToUpperInvariant(), Value = D(t["fee"]) }
+                OrderTypeId = this.OrderTypeOf(t.OrderId),
+                Side = t.Amount < 0 ? Side.Sell : Side.Buy,
+                Price = t.Price,
+                Quantity = Math.Abs(t.Amount),
+                DateTime = t.Time,
+                Fee = new PnLItem { AssetID = settle.ToUpperInvariant(), Value = t.Fee ?? 0 }
             };
         }
 
-        /// <summary>A contract's position (one per contract): signed size in contracts, entry and liquidation price.</summary>
-        private MessageOpenPosition CreatePosition(JObject p, string settle)
+        /// <summary>A contract's position (one per contract), the part's GateIOFuturesPosition: signed size in contracts,
+        /// entry and liquidation price.</summary>
+        private MessageOpenPosition CreatePosition(GateIOFuturesPosition p, string settle)
         {
-            double size = D(p["size"]);
-            string symbolId = ContractId((string)p["contract"], settle);
+            string symbolId = ContractId(p.Contract, settle);
             return new MessageOpenPosition(symbolId)
             {
                 PositionId = symbolId,
                 AccountId = this.FuturesAccountId(settle),
-                Side = size < 0 ? Side.Sell : Side.Buy,
-                Quantity = Math.Abs(size),
-                OpenPrice = D(p["entry_price"]),
-                LiquidationPrice = p["liq_price"] != null ? D(p["liq_price"]) : double.NaN,
-                OpenTime = DateTimeOffset.FromUnixTimeSeconds((long)D(p["open_time"])).UtcDateTime
+                Side = p.Side,
+                Quantity = Math.Abs(p.Size),
+                OpenPrice = p.EntryPrice,
+                LiquidationPrice = p.LiqPrice,
+                OpenTime = p.OpenTime
             };
         }
 
@@ -196,7 +198,7 @@ namespace GateIOVendor
             foreach (var settle in this.Settles)
             {
                 var rows = this.Client.Get($"/futures/{settle}/positions", null, token, out _);
-                foreach (var p in (rows ?? new JArray()).OfType<JObject>().Where(p => D(p["size"]) != 0))
+                foreach (var p in (rows ?? new JArray()).OfType<JObject>().Select(p => p.ToObject<GateIOFuturesPosition>()).Where(p => p.Size != 0))
                     result.Add(this.CreatePosition(p, settle));
             }
 
@@ -205,7 +207,8 @@ namespace GateIOVendor
 
         /// <summary>
         /// The account's fills between From and To: spot /spot/my_trades, futures /futures/{settle}/my_trades_timerange
-        /// (from/to in seconds, 100 a page, newest first; a full page asks again up to its oldest fill).
+        /// (from/to in seconds, 100 a page, newest first; a full page asks again up to its oldest fill). A futures fill's
+        /// time is whole seconds, so fills of one second keep the exchange's order (rising ids).
         /// </summary>
         public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
         {
@@ -214,8 +217,8 @@ namespace GateIOVendor
             if (this.Settings.Products.UseSpot)
                 this.LoadPages("/spot/my_trades", null, parameters.From, parameters.To, token, this.CreateSpotTrade, t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
             foreach (var settle in this.Settles)
-                this.LoadPages($"/futures/{settle}/my_trades_timerange", null, parameters.From, parameters.To, token, t => this.CreateFuturesTrade(t, settle), t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
-            return trades.Values.Where(t => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(t.SymbolId)).OrderBy(t => t.DateTime).ToList();
+                this.LoadPages($"/futures/{settle}/my_trades_timerange", null, parameters.From, parameters.To, token, t => this.CreateFuturesTrade(t.ToObject<GateIOFuturesTrade>(), settle), t => t.SymbolId + "|" + t.TradeId, t => t.DateTime, trades);
+            return trades.Values.Where(t => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(t.SymbolId)).OrderBy(t => t.DateTime).ThenBy(t => t.TradeId.Length).ThenBy(t => t.TradeId, StringComparer.Ordinal).ToList();
         }
 
         /// <summary>
@@ -229,7 +232,7 @@ namespace GateIOVendor
             if (this.Settings.Products.UseSpot)
                 this.LoadPages("/spot/orders", "status=finished&", parameters.From, parameters.To, token, o => History(this.CreateSpotOrder(o), (string)o["finish_as"]), h => h.OrderId, h => h.LastUpdateTime, orders);
             foreach (var settle in this.Settles)
-                this.LoadPages($"/futures/{settle}/orders_timerange", null, parameters.From, parameters.To, token, o => History(this.CreateFuturesOrder(o, settle), (string)o["finish_as"]), h => h.OrderId, h => h.LastUpdateTime, orders);
+                this.LoadPages($"/futures/{settle}/orders_timerange", null, parameters.From, parameters.To, token, o => { var f = o.ToObject<GateIOFuturesOrder>(); return History(this.CreateFuturesOrder(f, settle), f.FinishAs.ToString()); }, h => h.OrderId, h => h.LastUpdateTime, orders);
             return orders.Values.Where(h => parameters.SymbolIds == null || parameters.SymbolIds.Length == 0 || parameters.SymbolIds.Contains(h.SymbolId)).OrderBy(h => h.LastUpdateTime).ToList();
         }
 

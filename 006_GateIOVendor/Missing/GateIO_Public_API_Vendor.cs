@@ -4,9 +4,12 @@ namespace GateIOVendor
     using System.Collections.Concurrent;
     using System.Collections.Generic;
     using System.Diagnostics;
+    using System.Globalization;
     using System.Linq;
     using System.Threading;
+    using global::GateIOVendor.API.REST.Models;
     using global::GateIOVendor.API.Websocket;
+    using global::GateIOVendor.API.Websocket.Models;
     using Newtonsoft.Json.Linq;
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
@@ -22,8 +25,8 @@ namespace GateIOVendor
     {
         internal const string ExchangeId = "Gate.io";
         protected readonly GateIO_Public_API_Client Client;
-        protected readonly ConcurrentDictionary<string, JObject> SpotPairs = new();
-        protected readonly ConcurrentDictionary<string, (string Settle, JObject Contract)> Contracts = new();
+        protected readonly ConcurrentDictionary<string, GateIOSpotSymbol> SpotPairs = new();
+        protected readonly ConcurrentDictionary<string, (string Settle, GateIOFuturesContract Contract)> Contracts = new();
         protected readonly ConcurrentDictionary<string, GateIOStream> streams = new();
         private readonly ConcurrentDictionary<string, int> subscriptions = new();
 
@@ -40,8 +43,8 @@ namespace GateIOVendor
                 var pairs = this.Client.Get("/spot/currency_pairs", null, token, out var error);
                 if (error != null)
                     return ConnectionResult.CreateFail(error);
-                foreach (var p in pairs.OfType<JObject>().Where(p => (string)p["trade_status"] != "untradable"))
-                    this.SpotPairs[(string)p["id"]] = p;
+                foreach (var p in pairs.ToObject<GateIOSpotSymbol[]>().Where(p => p.TradeStatus != GateIOTradeStatus.untradable))
+                    this.SpotPairs[p.Name] = p;
                 if (!this.OpenStream("spot", this.Settings.SpotWebsocketEndpoint, token, out error))
                     return ConnectionResult.CreateFail(error);
             }
@@ -53,8 +56,8 @@ namespace GateIOVendor
                 var contracts = this.Client.Get($"/futures/{settle}/contracts", null, token, out var error);
                 if (error != null)
                     return ConnectionResult.CreateFail(error);
-                foreach (var c in contracts.OfType<JObject>().Where(c => !(bool?)c["in_delisting"] ?? true))
-                    this.Contracts[ContractId((string)c["name"], settle)] = (settle, c);
+                foreach (var c in contracts.ToObject<GateIOFuturesContract[]>().Where(c => !c.InDelisting))
+                    this.Contracts[ContractId(c.Name, settle)] = (settle, c);
                 if (!this.OpenStream(settle, url, token, out error))
                     return ConnectionResult.CreateFail(error);
             }
@@ -103,28 +106,29 @@ namespace GateIOVendor
             => new List<MessageExchange> { new() { Id = ExchangeId, ExchangeName = ExchangeId } };
 
         public override IList<MessageAsset> GetAssets(CancellationToken token)
-            => this.SpotPairs.Values.SelectMany(p => new[] { (string)p["base"], (string)p["quote"] })
-                .Concat(this.Contracts.Values.SelectMany(c => ((string)c.Contract["name"]).Split('_')))
+            => this.SpotPairs.Values.SelectMany(p => new[] { p.Base, p.Quote })
+                .Concat(this.Contracts.Values.SelectMany(c => new[] { c.Contract.BaseCurrencyAssetID, c.Contract.QuotingCurrencyAssetID }))
                 .Distinct().Select(a => new MessageAsset { Id = a, Name = a, MinimumChange = 1e-8 }).ToList<MessageAsset>();
 
         public override IList<MessageSymbol> GetSymbols(CancellationToken token)
             => this.SpotPairs.Values.Select(this.CreateSpotSymbol).Concat(this.Contracts.Select(c => this.CreateContractSymbol(c.Key, c.Value.Contract))).ToList();
 
-        private MessageSymbol CreateSpotSymbol(JObject p)
+        /// <summary>A currency pair, the part's GateIOSpotSymbol.</summary>
+        private MessageSymbol CreateSpotSymbol(GateIOSpotSymbol p)
         {
             // precision and amount_precision are decimal places of price and amount.
-            double tick = Math.Pow(10, -((int?)p["precision"] ?? 8));
-            double step = Math.Pow(10, -((int?)p["amount_precision"] ?? 8));
-            return new MessageSymbol((string)p["id"])
+            double tick = Math.Pow(10, -p.Precision);
+            double step = Math.Pow(10, -p.AmountPrecision);
+            return new MessageSymbol(p.Name)
             {
-                Name = (string)p["id"],
-                Description = p["base"] + "/" + p["quote"],
+                Name = p.Name,
+                Description = p.Base + "/" + p.Quote,
                 SymbolType = SymbolType.Crypto,
                 ExchangeId = ExchangeId,
                 HistoryType = HistoryType.Last,
-                ProductAssetId = (string)p["base"],
-                QuotingCurrencyAssetID = (string)p["quote"],
-                MinLot = p["min_base_amount"] != null ? D(p["min_base_amount"]) : step,
+                ProductAssetId = p.Base,
+                QuotingCurrencyAssetID = p.Quote,
+                MinLot = p.MinBaseAmount > 0 ? p.MinBaseAmount : step,
                 MaxLot = double.MaxValue,
                 LotStep = step,
                 TickSize = tick,
@@ -134,11 +138,11 @@ namespace GateIOVendor
 
         internal static string ContractId(string name, string settle) => name + "." + settle;
 
-        private MessageSymbol CreateContractSymbol(string id, JObject c)
+        /// <summary>A perpetual contract, the part's GateIOFuturesContract.</summary>
+        private MessageSymbol CreateContractSymbol(string id, GateIOFuturesContract c)
         {
-            string name = (string)c["name"];
-            var parts = name.Split('_');
-            double tick = D(c["order_price_round"]);
+            string name = c.Name;
+            double tick = c.OrderPriceRound;
             return new MessageSymbol(id)
             {
                 Name = name,
@@ -146,12 +150,12 @@ namespace GateIOVendor
                 SymbolType = SymbolType.Swap,
                 ExchangeId = ExchangeId,
                 HistoryType = HistoryType.Last,
-                ProductAssetId = parts[0],
-                QuotingCurrencyAssetID = parts.Length > 1 ? parts[1] : parts[0],
+                ProductAssetId = c.BaseCurrencyAssetID,
+                QuotingCurrencyAssetID = c.QuotingCurrencyAssetID,
                 // Futures amounts are whole contracts of quanto_multiplier base units each.
-                LotSize = D(c["quanto_multiplier"]) is var m && m > 0 ? m : 1,
-                MinLot = c["order_size_min"] != null ? D(c["order_size_min"]) : 1,
-                MaxLot = c["order_size_max"] != null ? D(c["order_size_max"]) : double.MaxValue,
+                LotSize = c.QuantoMultiplier > 0 ? c.QuantoMultiplier : 1,
+                MinLot = c.OrderSizeMin > 0 ? c.OrderSizeMin : 1,
+                MaxLot = c.OrderSizeMax > 0 ? c.OrderSizeMax : double.MaxValue,
                 LotStep = 1,
                 TickSize = tick,
                 VariableTickList = new List<VariableTick> { new(tick) }
@@ -202,7 +206,7 @@ namespace GateIOVendor
             if (this.Contracts.TryGetValue(id, out var c))
             {
                 this.streams.TryGetValue(c.Settle, out var fs);
-                id = (string)c.Contract["name"];
+                id = c.Contract.Name;
                 return p.SubscribeType switch
                 {
                     SubscribeQuoteType.Level1 => (fs, GateIOWebsocketChannels.FuturesBookTicker, new[] { id }),
@@ -234,24 +238,23 @@ namespace GateIOVendor
             {
                 case GateIOWebsocketChannels.SpotBookTicker:
                 case GateIOWebsocketChannels.FuturesBookTicker:
-                    this.PushMessage(new Quote(Id((string)result["s"]), D(result["b"]), D(result["B"]), D(result["a"]), D(result["A"]), FromMs((long)result["t"])));
+                    var ticker = result.ToObject<GateIOBookTicker>();
+                    this.PushMessage(new Quote(Id(ticker.InstrumentId), ticker.Bid, ticker.BidAmount, ticker.Ask, ticker.AskAmount, ticker.Time));
                     break;
                 case GateIOWebsocketChannels.SpotTickers:
                 case GateIOWebsocketChannels.FuturesTickers:
                     // The day bar, as the part's market vendor makes it: bid and ask only from a spot ticker, a contract's
-                    // funding rate where it has one. Spot sends one ticker, futures a list.
-                    foreach (var t in result is JArray list ? list.OfType<JObject>() : new[] { (JObject)result })
+                    // funding rate where it has one. Spot sends one ticker, futures a list (the part's GateIOTicker).
+                    foreach (var t in (result is JArray list ? list.OfType<JObject>() : new[] { (JObject)result }).Select(t => t.ToObject<GateIOTicker>()))
                     {
-                        bool spot = market == "spot";
-                        var bar = new DayBar(Id((string)(t["currency_pair"] ?? t["contract"])), DateTimeOffset.FromUnixTimeSeconds((long)message["time"]).UtcDateTime)
+                        var bar = new DayBar(Id(t.InstrumentId), DateTimeOffset.FromUnixTimeSeconds((long)message["time"]).UtcDateTime)
                         {
-                            Last = D(t["last"]), High = D(t["high_24h"]), Low = D(t["low_24h"]), ChangePercentage = D(t["change_percentage"]),
-                            Volume = D(t[spot ? "base_volume" : "volume_24h_base"]), QuoteAssetVolume = D(t[spot ? "quote_volume" : "volume_24h_quote"])
+                            Last = t.Last, High = t.High24h, Low = t.Low_24h, ChangePercentage = t.ChangePercentage, Volume = t.BaseVolume, QuoteAssetVolume = t.QuoteVolume
                         };
-                        if (spot)
-                            (bar.Ask, bar.Bid) = (D(t["lowest_ask"]), D(t["highest_bid"]));
-                        else if (t["funding_rate"] != null)
-                            bar.FundingRate = D(t["funding_rate"]);
+                        if (market == "spot")
+                            (bar.Ask, bar.Bid) = (t.LowestAsk, t.HighestBid);
+                        else if (t.FundingRate != null)
+                            bar.FundingRate = t.FundingRate.Value;
                         this.PushMessage(bar);
                     }
 
@@ -279,18 +282,14 @@ namespace GateIOVendor
                 case GateIOWebsocketChannels.SpotOrderBook:
                 case GateIOWebsocketChannels.FuturesOrderBook:
                 {
+                    // The part's GateIOOrderBookUpdateResponse: spot levels are [price, amount], futures levels {p, s}.
+                    var book = result.ToObject<GateIOOrderBookUpdateResponse>();
                     string symbol = Id((string)(result["s"] ?? result["contract"]));
-                    var time = FromMs((long)result["t"]);
-                    var dom = new DOMQuote(symbol, time);
-                    // Spot levels are [price, amount]; futures levels are {p, s}.
-                    foreach (var (side, list) in new[] { (QuotePriceType.Bid, dom.Bids), (QuotePriceType.Ask, dom.Asks) })
+                    var dom = new DOMQuote(symbol, book.Time);
+                    foreach (var (side, list, levels) in new[] { (QuotePriceType.Bid, dom.Bids, book.Bids), (QuotePriceType.Ask, dom.Asks, book.Asks) })
                     {
-                        foreach (var row in (JArray)result[side == QuotePriceType.Bid ? "bids" : "asks"])
-                        {
-                            var price = row is JArray ? row[0] : row["p"];
-                            var size = row is JArray ? row[1] : row["s"];
-                            list.Add(new Level2Quote(side, symbol, price.ToString(), D(price), D(size), time));
-                        }
+                        foreach (var level in levels ?? new GateIOOrderBookLevelItem[0])
+                            list.Add(new Level2Quote(side, symbol, level.Price.ToString(CultureInfo.InvariantCulture), level.Price, level.Size, book.Time));
                     }
 
                     this.PushMessage(dom);
@@ -326,7 +325,7 @@ namespace GateIOVendor
             long from = new DateTimeOffset(fromTime).ToUnixTimeSeconds(), to = new DateTimeOffset(toTime).ToUnixTimeSeconds();
             bool futures = this.Contracts.TryGetValue(id, out var contract);
             if (futures)
-                id = (string)contract.Contract["name"];
+                id = contract.Contract.Name;
 
             if (requestParameters.Aggregation is HistoryAggregationTime time)
             {
@@ -336,14 +335,10 @@ namespace GateIOVendor
                 var rows = futures
                     ? this.Client.Get($"/futures/{contract.Settle}/candlesticks", $"contract={id}&interval={interval}&from={from}&to={to}", token, out _)
                     : this.Client.Get("/spot/candlesticks", $"currency_pair={id}&interval={interval}&from={from}&to={to}", token, out _);
-                foreach (var r in rows ?? new JArray())
-                {
-                    // Spot rows: [time, quote volume, close, high, low, open, base volume, finished]; futures: {t, v, c, h, l, o}.
-                    var bar = r is JArray
-                        ? new HistoryItemBar { TicksLeft = FromMs((long)D(r[0]) * 1000).Ticks, Open = D(r[5]), High = D(r[3]), Low = D(r[4]), Close = D(r[2]), Volume = D(r[6]), QuoteAssetVolume = D(r[1]) }
-                        : new HistoryItemBar { TicksLeft = FromMs((long)D(r["t"]) * 1000).Ticks, Open = D(r["o"]), High = D(r["h"]), Low = D(r["l"]), Close = D(r["c"]), Volume = D(r["v"]) };
-                    items.Add(bar);
-                }
+                // The part's GateIOCandleItem: spot rows [time, quote volume, close, high, low, open, base volume, finished];
+                // futures {t, v, c, h, l, o, sum}.
+                foreach (var c in (rows ?? new JArray()).ToObject<GateIOCandleItem[]>())
+                    items.Add(new HistoryItemBar { TicksLeft = c.Time.Ticks, Open = c.Open, High = c.High, Low = c.Low, Close = c.Close, Volume = c.Volume ?? 0, QuoteAssetVolume = c.QuoteCurrencyVolume ?? 0 });
             }
             else if (requestParameters.Aggregation is HistoryAggregationTick)
             {

@@ -7,10 +7,15 @@ global using SymbolInfoBase = KuCoinVendor.Futures.KuCoinSymbol;
 global using SymbolKind = KuCoinVendor.Api.KuCoinSymbolType;
 // An account row's type (main, trade, margin) is the part's AccountKind.
 global using AccountType = KuCoinVendor.Internal.AccountKind;
-// The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of added/Api/Common.
+// The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of Internal/CJ.cs.
 global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
-global using KuCoinOrderSide = KuCoinVendor.Api.Common.OrderSide;
-global using KuCoinOrderType = KuCoinVendor.Api.Common.OrderType;
+global using KuCoinOrderSide = KuCoinVendor.Internal.SideCode;
+global using KuCoinOrderType = KuCoinVendor.Internal.OrderKind;
+// The base of the part's order replies 납.납냵 (src/_/__.9.cs) under its hidden names: the order message base, its type
+// and time in force.
+global using 냬낮 = KuCoinVendor.Api.OrderRequestBase;
+global using 냬냨 = KuCoinVendor.Internal.OrderKind;
+global using 냬냉 = KuCoinVendor.Internal.OrderTimeInForce;
 
 namespace KuCoinVendor.Api
 {
