@@ -25,5 +25,19 @@ namespace a
         internal static string 냴() => "{냴}";
         internal static string 냖() => "{냖}";
         internal static string 냄() => "{냄}";
+        internal static string 낚() => "{낚}";
+        internal static string 날() => "{날}";
+        internal static string 낦() => "{낦}";
+        internal static string 남() => "{남}";
+        internal static string 낸() => "{낸}";
+        internal static string 낺() => "{낺}";
+        internal static string 낽() => "{낽}";
+        internal static string 냇() => "{냇}";
+        internal static string 냚() => "{냚}";
+        internal static string 냧() => "{냧}";
+        internal static string 냵() => "{냵}";
+        internal static string 냸() => "{냸}";
+        internal static string 넁() => "{넁}";
+        internal static string 넏() => "{넏}";
     }
 }

@@ -12,6 +12,7 @@ global using QuavaBexQuote = 냂.BestQuote;
 global using TradingPlatform.BusinessLayer.Utils;
 global using MarketInfo = 냂.MarketInfo;
 global using QuavaBexConverters = 냂.Converter;
+global using QuavaBexConverter = 냂.Converter;
 global using QuavaBexPrivateDataBase = 냂.AccountProfile;
 global using IQuavaBexTimedResponse = 냂.ITimedItem;
 global using IRabbitTimeItem = 냂.ITimedItem;

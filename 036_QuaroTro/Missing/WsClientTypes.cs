@@ -1,12 +1,9 @@
-// The part's absent WebSocket client helpers, written from their callers in WebSocketApiClient.
+// The part's absent WebSocket client helpers, written from their callers in WebSocketApiClient (its data and error
+// handlers are IVendorWSInterface.cs' delegates, joined in PublicApiNames.cs).
 using System.Text.Json;
 
 namespace QuaroTro.API.Infrastructure
 {
-    internal delegate void ChannelDataHandler(ref JsonElement data, string channel, string subscriberId, bool isSnapshot);
-
-    internal delegate void ConnectionErrorHandler(string error);
-
     /// <summary>Waits for the reply with one request id; the receiver sets Response and isFinish.</summary>
     internal class ResponseWaiter<T> where T : class
     {

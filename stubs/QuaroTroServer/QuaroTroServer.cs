@@ -1,14 +1,13 @@
 // Stands in for: the QuavaBex exchange (REST and WebSocket API), for the 036 vendor's tests; built on
-// stubs/ExchangeServers' LocalServer (127.0.0.1, free port). The exchange's own routes and channel names are hidden in
-// the part, so these are the build's own (the ones its QuavaBexClient calls):
-// REST (answers {"result":…} or {"error":…}): GET /markets (the markets added), GET /markets/{id}/trades?start_time&
-// end_time (ms; the trades added in that range, newest first), GET /markets/{id}/candles?period&start_time&end_time
-// (s; candles added with that period in range, newest first). Any other request is a private one whose signing is
+// stubs/ExchangeServers' LocalServer (127.0.0.1, free port). The exchange's routes, parameter and channel names are hidden
+// strings in the part, so they are the vendor's markers ("{…}"), under RestUrl:
+// REST (answers {"result":…} or {"error":…}): GET {낸} (the markets added), GET {낦}?{남}=market&{낽}=offset&{냵}=limit
+// (the market's trades added, newest first, one page), GET {날}?{남}=market&{낺}=start&{낚}=end&{냸}=minutes (s; the
+// candles added with that period in range, newest first). Any other request is a private one whose signing is
 // checked: RBT-API-KEY must be its key and RBT-SIGNATURE "0x" + hex HMAC-SHA256 (key: the hex secret) of the SHA-256 of
 // the parameters (GET: the query; else the JSON body plus method=the route and path=the verb), sorted by name as the
 // vendor sorts them, "name=value" joined with '&' (GET) or nothing, followed by RBT-TS; else 401.
-// The private routes and their parameter names are the vendor's hidden strings, so they are its markers ("{…}"), under
-// RestUrl: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
+// Private routes: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
 // (place, amend, cancel; answers [order]), GET {OrdersEndpoint} and {FillsEndpoint} (the orders and fills
 // timed in range, paged), GET {BalanceOperationsEndpoint} (the operations of the type in range), DELETE {CancelAllEndpoint}; other signed GETs answer
 // "ok". The profile carries its leverage per market (SetLeverage). A limit or stop order rests until Fill; a market order fills at once at the market's last price. Each change
@@ -16,7 +15,9 @@
 // (subscribable by a session authorised with the private token). One position per market (netted); closing part of it
 // adds the gain to the balance.
 // WebSocket /ws: the "{}" ping (echoed), {"id","connect":{"token"}} (accepted only with its tokens), {"id","subscribe"|
-// "unsubscribe":{"channel"}} (for an authorised session); Publish pushes {"push":{"channel","pub"}} to subscribers.
+// "unsubscribe":{"channel"}} (for an authorised session; a subscribe is answered with the channel's last publication,
+// its snapshot); Publish pushes {"push":{"channel","pub"}} to subscribers. Public channels: "{냇}:<market>" (trades),
+// "{넁}:<market>" (order book), "{냚}:<market>" (market statistics).
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text;
@@ -35,6 +36,7 @@ public class QuavaBexTestServer : LocalServer
     private readonly string privateToken;
     private readonly object locker = new();
     private readonly List<JsonObject> markets = new();
+    private readonly Dictionary<string, JsonNode> lastPublications = new();
     private readonly List<(string Market, long TimeUs, JsonObject Trade)> trades = new();
     private readonly List<(string Market, string Period, long TimeS, JsonObject Candle)> candles = new();
 
@@ -76,6 +78,8 @@ public class QuavaBexTestServer : LocalServer
     /// <summary>Pushes a publication to every session subscribed to the channel; returns how many got it.</summary>
     public int Publish(string channel, JsonNode pub)
     {
+        lock (locker)
+            lastPublications[channel] = pub.DeepClone();
         var count = 0;
         foreach (var session in Sessions)
         {
@@ -97,36 +101,29 @@ public class QuavaBexTestServer : LocalServer
 
     protected override HttpResponseData OnHttp(HttpRequestData request)
     {
-        var parts = request.Path.Trim('/').Split('/');
-        var query = request.QueryParameters;
-        if (request.Method == "GET" && parts[0] == "markets")
+        var route = Uri.UnescapeDataString(request.Path.TrimStart('/'));
+        var query = request.QueryParameters.ToDictionary(q => Uri.UnescapeDataString(q.Key), q => q.Value);
+        if (request.Method == "GET" && route is MARKETS or TRADES or CANDLES)
         {
             lock (locker)
             {
-                if (parts.Length == 1)
+                if (route == MARKETS)
                     return Result(new JsonArray(markets.Select(m => (JsonNode)m.DeepClone()).ToArray()));
-                if (parts.Length == 3 && parts[2] == "trades")
-                {
-                    long from = Long(query, "start_time") * 1000, to = Long(query, "end_time") * 1000;
-                    return Result(new JsonArray(trades.Where(t => t.Market == parts[1] && t.TimeUs >= from && t.TimeUs <= to)
-                        .OrderByDescending(t => t.TimeUs).Select(t => (JsonNode)t.Trade.DeepClone()).ToArray()));
-                }
-                if (parts.Length == 3 && parts[2] == "candles")
-                {
-                    long from = Long(query, "start_time"), to = Long(query, "end_time");
-                    query.TryGetValue("period", out var period);
-                    return Result(new JsonArray(candles.Where(c => c.Market == parts[1] && c.Period == period && c.TimeS >= from && c.TimeS <= to)
-                        .OrderByDescending(c => c.TimeS).Select(c => (JsonNode)c.Candle.DeepClone()).ToArray()));
-                }
+                query.TryGetValue("{남}", out var market);
+                if (route == TRADES)
+                    return Result(new JsonArray(trades.Where(t => t.Market == market).OrderByDescending(t => t.TimeUs)
+                        .Skip((int)Long(query, "{낽}")).Take((int)Long(query, "{냵}")).Select(t => (JsonNode)t.Trade.DeepClone()).ToArray()));
+                long from = Long(query, "{낺}"), to = Long(query, "{낚}");
+                query.TryGetValue("{냸}", out var period);
+                return Result(new JsonArray(candles.Where(c => c.Market == market && c.Period == period && c.TimeS >= from && c.TimeS <= to)
+                    .OrderByDescending(c => c.TimeS).Select(c => (JsonNode)c.Candle.DeepClone()).ToArray()));
             }
-            return new(404, "{\"error\":\"not found\"}");
         }
         if (apiKey == null || request.Header("RBT-API-KEY") != apiKey)
             return new(401, "{\"error\":\"unauthorized\"}");
-        var route = Uri.UnescapeDataString(request.Path.TrimStart('/'));
         var get = request.Method == "GET";
         var p = get
-            ? query.ToDictionary(q => Uri.UnescapeDataString(q.Key), q => q.Value)
+            ? query
             : JsonNode.Parse(request.Body)!.AsObject().ToDictionary(e => e.Key, e => e.Value!.GetValueKind() == System.Text.Json.JsonValueKind.Number
                 ? e.Value.GetValue<double>().ToString(CultureInfo.InvariantCulture) : (string)e.Value);
         var signed = new Dictionary<string, string>(p);
@@ -158,6 +155,7 @@ public class QuavaBexTestServer : LocalServer
         }
     }
 
+    private const string MARKETS = "{낸}", TRADES = "{낦}", CANDLES = "{날}";
     private const string PROFILE = "{ProfileEndpoint}", ORDERS = "{OrdersEndpoint}", FILLS = "{FillsEndpoint}", CANCEL_ALL = "{CancelAllEndpoint}";
     private const string SYMBOL = "{SymbolParameter}", ORDER_ID = "{OrderIdParameter}", PRICE = "{PriceParameter}", TRIGGER = "{TriggerPriceParameter}", SIZE = "{SizeParameter}";
     public const long ProfileId = 42;
@@ -377,6 +375,10 @@ public class QuavaBexTestServer : LocalServer
             else
                 Channels(session).Remove((string)unsubscribe["channel"]);
         }
-        session.Send(new JsonObject { ["id"] = id, [subscribe != null ? "subscribe" : "unsubscribe"] = new JsonObject() }.ToJsonString());
+        JsonNode snapshot = null;
+        if (subscribe != null)
+            lock (locker)
+                snapshot = lastPublications.GetValueOrDefault((string)subscribe["channel"])?.DeepClone();
+        session.Send(new JsonObject { ["id"] = id, [subscribe != null ? "subscribe" : "unsubscribe"] = snapshot ?? new JsonObject() }.ToJsonString());
     }
 }

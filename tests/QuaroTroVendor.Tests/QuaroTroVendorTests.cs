@@ -17,7 +17,7 @@ public class QuaroTroVendorTests
     private static QuavaBexTestServer Server()
     {
         var server = new QuavaBexTestServer(Token, "key", "00ff", "private-jwt");
-        server.AddMarket("BTC-USD", "BTC", "USD", "spot", 0.001, 0.5);
+        server.AddMarket("BTC-USD", "BTC", "USD", "perpetual", 0.001, 0.5);
         return server;
     }
 
@@ -51,7 +51,7 @@ public class QuaroTroVendorTests
         Assert.True(result.Success, result.Message);
         Assert.Equal(PingEnum.Connected, vendor.Ping().State);
         var symbol = Assert.Single(vendor.GetSymbols(CancellationToken.None));
-        Assert.Equal(("BTC-USD", SymbolType.Crypto, "BTC", "USD", 0.001), (symbol.Id, symbol.SymbolType, symbol.ProductAssetId, symbol.QuotingCurrencyAssetID, symbol.MinLot));
+        Assert.Equal(("BTC-USD", SymbolType.DerivativeCurrencies, "BTC", "USD", 0.001), (symbol.Id, symbol.SymbolType, symbol.ProductAssetId, symbol.QuotingCurrencyAssetID, symbol.MinLot));
         Assert.Equal(new[] { "BTC", "USD" }, vendor.GetAssets(CancellationToken.None).Select(a => a.Id).OrderBy(a => a));
         vendor.Disconnect();
     }
@@ -73,8 +73,8 @@ public class QuaroTroVendorTests
         var vendor = Connected(server, out _, messages);
         vendor.OnConnected(CancellationToken.None);
         vendor.SubscribeSymbol(new SubscribeQuotesParameters("BTC-USD", SubscribeQuoteType.Last) { CancellationToken = CancellationToken.None });
-        var trade = new JsonObject { ["id"] = "t1", ["price"] = 101.5, ["size"] = 2.0, ["timestamp"] = 1_700_000_000_000_000L, ["taker_side"] = "short" };
-        for (var i = 0; i < 100 && server.Publish("trades:BTC-USD", trade) == 0; i++)
+        var trade = new JsonObject { ["data"] = new JsonArray(new JsonObject { ["id"] = "t1", ["price"] = 101.5, ["size"] = 2.0, ["timestamp"] = 1_700_000_000_000_000L, ["taker_side"] = "short" }) };
+        for (var i = 0; i < 100 && server.Publish("{냇}:BTC-USD", trade) == 0; i++)
             Thread.Sleep(20);
         for (var i = 0; i < 100 && messages.IsEmpty; i++)
             Thread.Sleep(20);
@@ -83,21 +83,44 @@ public class QuaroTroVendorTests
         vendor.Disconnect();
     }
 
+    /// <summary>Quotes come from the market statistics channel: a change of its best bid or ask is a quote.</summary>
     [Fact]
-    public void BookStream_PushesDomAndClosedLevels()
+    public void QuoteStream_StatisticsBestBidAskPushQuote()
     {
         using var server = Server();
         var messages = new ConcurrentQueue<Message>();
         var vendor = Connected(server, out _, messages);
         vendor.OnConnected(CancellationToken.None);
+        vendor.SubscribeSymbol(new SubscribeQuotesParameters("BTC-USD", SubscribeQuoteType.Quote) { CancellationToken = CancellationToken.None });
+        var stats = JsonNode.Parse("{\"data\":{\"best_bid\":100.5,\"best_ask\":101,\"last_update_time\":1700000000000000}}");
+        for (var i = 0; i < 3000 && server.Publish("{냚}:BTC-USD", stats) == 0; i++)
+            Thread.Sleep(20);
+        for (var i = 0; i < 3000 && messages.OfType<Quote>().FirstOrDefault() == null; i++)
+            Thread.Sleep(20);
+        var quote = messages.OfType<Quote>().First();
+        Assert.Equal(("BTC-USD", 100.5, 101.0), (quote.SymbolId, quote.Bid, quote.Ask));
+        vendor.Disconnect();
+    }
+
+    /// <summary>The book's snapshot (the subscription's answer) is the DOM, its updates are Level 2 quotes.</summary>
+    [Fact]
+    public void BookStream_SnapshotPushesDom_UpdatePushesClosedLevels()
+    {
+        using var server = Server();
+        var messages = new ConcurrentQueue<Message>();
+        var vendor = Connected(server, out _, messages);
+        vendor.OnConnected(CancellationToken.None);
+        var book = JsonNode.Parse("{\"data\":{\"timestamp\":1700000000000000,\"sequence\":1,\"bids\":[[100,1],[99,2]],\"asks\":[[101,3]]}}");
+        server.Publish("{넁}:BTC-USD", book);
         vendor.SubscribeSymbol(new SubscribeQuotesParameters("BTC-USD", SubscribeQuoteType.Level2) { CancellationToken = CancellationToken.None });
-        var book = JsonNode.Parse("{\"timestamp\":1700000000000000,\"sequence\":1,\"bids\":[[100,1],[99,0]],\"asks\":[[101,3]]}");
-        for (var i = 0; i < 100 && server.Publish("orderbook:BTC-USD", book) == 0; i++)
+        for (var i = 0; i < 3000 && messages.IsEmpty; i++)
             Thread.Sleep(20);
-        for (var i = 0; i < 100 && messages.Count < 4; i++)
-            Thread.Sleep(20);
-        var dom = Assert.Single(messages.OfType<DOMQuote>());
+        var dom = Assert.IsType<DOMQuote>(Assert.Single(messages));
         Assert.Equal((2, 1), (dom.Bids.Count, dom.Asks.Count));
+        var update = JsonNode.Parse("{\"data\":{\"timestamp\":1700000000001000,\"sequence\":2,\"bids\":[[100,1],[99,0]],\"asks\":[[101,3]]}}");
+        server.Publish("{넁}:BTC-USD", update);
+        for (var i = 0; i < 3000 && messages.Count < 4; i++)
+            Thread.Sleep(20);
         var levels = messages.OfType<Level2Quote>().ToArray();
         Assert.Equal(3, levels.Length);
         Assert.True(levels.Single(l => l.Price == 99).Closed);
@@ -110,7 +133,7 @@ public class QuaroTroVendorTests
         using var server = Server();
         var t0 = new DateTime(2026, 1, 1, 0, 0, 0, DateTimeKind.Utc);
         for (var h = 0; h < 3; h++)
-            server.AddCandle("BTC-USD", "3600", t0.AddHours(h), 10 + h, 12 + h, 9 + h, 11 + h, 5);
+            server.AddCandle("BTC-USD", "60", t0.AddHours(h), 10 + h, 12 + h, 9 + h, 11 + h, 5);
         var vendor = Connected(server, out _);
         var bars = vendor.LoadHistory(new HistoryRequestParameters
         {

@@ -22,12 +22,12 @@ namespace QuaroTro.Connection { using System.Collections.Generic; using TradingP
         /// OnLevel2Data as a level-2 handler, so one book can yield both a DOM snapshot and
         /// individual level-2 quotes.
         /// </summary>
-        public override void OnConnected(CancellationToken token) { if (client != null) { client.AddHandler(new QuavaBexTradeHandler(OnStreamData)); client.AddHandler(new QuavaBexQuoteHandler(OnStreamData)); client.AddLevel2Handler(new QuavaBexOrderBookHandler(OnLevel2Data)); client.AddHandler(new QuavaBexOrderBookHandler(OnStreamData)); client.AddHandler(new QuavaBexMarketInfoHandler(OnStreamData)); client.AddHandler(new QuavaBexMessageHandler(LogTrading)); } base.OnConnected(token); }
+        public override void OnConnected(CancellationToken token) { if (client != null) { client.Quote += new QuavaBexTradeHandler(OnStreamData); client.LastQuote += new QuavaBexQuoteHandler(OnStreamData); client.OpenInterest += new QuavaBexOrderBookHandler(OnLevel2Data); client.MarketInfo += new QuavaBexOrderBookHandler(OnStreamData); client.LastMarketInfo += new QuavaBexMarketInfoHandler(OnStreamData); client.Error += new QuavaBexMessageHandler(LogTrading); } base.OnConnected(token); }
         /// <summary>
         /// Removal builds new delegate wrappers; unregistering only works if the client matches
         /// handlers by their target method rather than by wrapper instance.
         /// </summary>
-        public override void Disconnect() { markets.Clear(); if (client != null) { client.RemoveHandler(new QuavaBexTradeHandler(OnStreamData)); client.RemoveHandler(new QuavaBexQuoteHandler(OnStreamData)); client.RemoveLevel2Handler(new QuavaBexOrderBookHandler(OnLevel2Data)); client.RemoveHandler(new QuavaBexOrderBookHandler(OnStreamData)); client.RemoveHandler(new QuavaBexMarketInfoHandler(OnStreamData)); client.RemoveHandler(new QuavaBexMessageHandler(LogTrading)); client.Disconnect(); } base.Disconnect(); }
+        public override void Disconnect() { markets.Clear(); if (client != null) { client.Quote -= new QuavaBexTradeHandler(OnStreamData); client.LastQuote -= new QuavaBexQuoteHandler(OnStreamData); client.OpenInterest -= new QuavaBexOrderBookHandler(OnLevel2Data); client.MarketInfo -= new QuavaBexOrderBookHandler(OnStreamData); client.LastMarketInfo -= new QuavaBexMarketInfoHandler(OnStreamData); client.Error -= new QuavaBexMessageHandler(LogTrading); client.Disconnect(); } base.Disconnect(); }
         public override PingResult Ping() => new PingResult() { State = client.IsConnected ? PingEnum.Connected : PingEnum.Disconnected, RoundTripTime = client.RoundTripTime };
         public override IList<MessageRule> GetRules(CancellationToken token) { var rules = base.GetRules(token); rules.Add(new MessageRule() { Name = Strings.냟(), Value = false }); return rules; }
         public override MessageSymbolTypes GetSymbolTypes(CancellationToken token) => new MessageSymbolTypes() { SymbolTypes = new[] { SymbolType.Crypto } };
@@ -68,7 +68,7 @@ namespace QuaroTro.Connection { using System.Collections.Generic; using TradingP
                         return tickItems;
                     }
                 case HistoryAggregationTime timeAggregation: {
-                        var period = QuavaBexConverter.ToCandlePeriod(timeAggregation.Period);
+                        var period = QuavaBexConverter.ToVendorPeriod(timeAggregation.Period);
                         QuavaBexCandle[] candles = client.GetCandles(market, requestParameters.FromTime, requestParameters.ToTime, period, requestParameters.CancellationToken, out var candlesError);
                         if (!string.IsNullOrEmpty(candlesError)) { this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(candlesError)); return new List<IHistoryItem>(); }
                         var barItems = new List<IHistoryItem>();
@@ -152,7 +152,7 @@ namespace QuaroTro.Connection { using System.Collections.Generic; using TradingP
         /// </summary>
         protected virtual bool TryCreateSymbol(QuavaBexMarket market, out MessageSymbol symbol) {
             symbol = new MessageSymbol(market.Id) {
-                Name = market.Id, SymbolType = QuavaBexConverter.ToSymbolType(market.ProductType!.Value), Description = QuavaBexConverter.GetDescription(market),
+                Name = market.Id, SymbolType = QuavaBexConverter.ToSymbolType(market.ProductType!.Value), Description = QuavaBexConverter.ToSymbolName(market),
                 QuotingType = SymbolQuotingType.Ticks, HistoryType = HistoryType.Last, DeltaCalculationType = DeltaCalculationType.INDIVIDUAL,
                 ExchangeId = Strings.넑(), ProductAssetId = market.BaseCurrency, QuotingCurrencyAssetID = market.QuoteCurrency, LotSize = 1,
                 LotStep = market.MinOrder!.Value, MinLot = market.MinOrder!.Value, VariableTickList = new List<VariableTick>() { new VariableTick(market.MinTick!.Value, 1d) },
