@@ -39,5 +39,12 @@ namespace a
         internal static string 냸() => "{냸}";
         internal static string 넁() => "{넁}";
         internal static string 넏() => "{넏}";
+        internal static string 낕() => "{낕}";
+        internal static string 낢() => "{낢}";
+        internal static string 낶() => "{낶}";
+        internal static string 낾() => "{낾}";
+        internal static string 낓() => "{낓}";
+        internal static string 낻() => "{낻}";
+        internal static string 낒낚() => "{낒낚}";
     }
 }

@@ -1,5 +1,6 @@
-// The names the part's market-data client (src/_/QuavaBexPublicApi.cs, namespace 냂; the vendor names it QuavaBexClient)
-// and its stream delegates (src/_/IVendorWSInterface.cs) stand under: the hidden names are the part's own classes under
+// The names the part's market-data client (src/_/QuavaBexPublicApi.cs, namespace 냂; the vendor names it QuavaBexClient),
+// its stream delegates (src/_/IVendorWSInterface.cs) and stream adapters (ExchangeMessageAdapter, MarketDataMessageAdapter:
+// their channel resolver 냂냏 is IVendorWSInterface.cs' IStreamMetadataProvider) stand under: the hidden names are the part's own classes under
 // their plain names (credentials, WebSocketApiClient, QuavaBexSymbolSubscription, the market-data models of API/Models,
 // the REST and stream envelopes of API/Infrastructure), and the plain handler names the vendor and the stream client
 // use are the delegates of IVendorWSInterface.cs.
@@ -30,6 +31,7 @@ global using 냂냍 = 냂.MessageHandler;
 global using QuavaBexMessageHandler = 냂.MessageHandler;
 global using ConnectionErrorHandler = 냂.MessageHandler;
 global using 냂넋 = 냂.JsonMessageHandler;
+global using 냂냏 = 냂.IStreamMetadataProvider;
 global using ChannelDataHandler = 냂.JsonMessageHandler;
 using System.Text.Json;
 using QuaroTro.API.Infrastructure;
@@ -68,10 +70,16 @@ namespace 냂
         internal static bool 낿(this QuavaBexSymbolSubscription symbol, 냂낱 info) => symbol.UpdateQuote(info);
         internal static bool 낒(this QuavaBexSymbolSubscription symbol, 냂낱 info) => symbol.UpdateMarketInfo(info);
 
+        internal static bool 낿(this IStreamMetadataProvider provider, string channel, out StreamConnectionManager.Models.StreamMetadata metadata, out string type) =>
+            provider.TryGetStreamMetadata(channel, out metadata, out type);
+
         internal static QuavaBexPublicRequestBuilder 낿(this QuavaBexPublicRequestBuilder builder, string key, string value) => builder.AddOrUpdateParameter(key, value);
         internal static QuavaBexPublicRequestBuilder 낿(this QuavaBexPublicRequestBuilder builder, string key, long value) => builder.AddOrUpdateParameter(key, value);
     }
 }
+
+// A namespace ExchangeMessageAdapter.cs imports and no file fills (it calls no type of it).
+namespace ExchangeConnectors { }
 
 namespace 낤
 {
