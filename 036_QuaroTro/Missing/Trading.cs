@@ -36,6 +36,8 @@ global using RabbitWsRequest = QuaroTro.API.Messages.SubscriptionRequest;
 global using RabbitWsSubscribe = QuaroTro.API.Messages.ChannelPayload;
 global using 냂낔 = QuaroTro.API.IPlatformDependentVendorIntegration;
 global using QuavaBexIntegationBalanceCalculator = 냂.QuavaBexBalanceCalculator;
+// The private stream's raw-message handler is the part's stream delegate (IVendorWSInterface.cs).
+global using RawMessageHandler = 냂.JsonMessageHandler;
 using System.Text.Json;
 using QuaroTro.API.Infrastructure;
 using QuaroTro.API.Messages;
@@ -76,7 +78,6 @@ namespace QuaroTro.API
     internal delegate void OnPositionCallback(QuavaBexOpenPosition position);
     internal delegate void OnProfileCallback(RabbitProfile profile);
     internal delegate void OnTradeCallback(RabbitFill fill);
-    internal delegate void RawMessageHandler(ref JsonElement message, string rawMessage, string channel, bool ignore);
 
     /// <summary>The hidden routes, parameter and channel names of the private API: markers.</summary>
     internal static class RabbitStrings
