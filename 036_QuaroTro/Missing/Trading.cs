@@ -6,8 +6,8 @@ global using QuavaBexMarket = 냂.MarketInfo;
 global using RabbitSymbol = 냂.MarketInfo;
 global using 냂낧 = 냂.MarketInfo;
 global using 냂낖 = 냂.ChartResolution;
-// A market's best bid and ask (the quotes channel, and the quote QuavaBexSymbolSubscription keeps from the market
-// statistics) is the part's BestQuote.
+// A market's best bid and ask (the quote QuavaBexSymbolSubscription keeps from the market statistics) is the part's
+// BestQuote.
 global using QuavaBexQuote = 냂.BestQuote;
 global using TradingPlatform.BusinessLayer.Utils;
 global using MarketInfo = 냂.MarketInfo;
@@ -214,13 +214,13 @@ namespace QuaroTro.API
 
         internal QuavaBexService(RabbitLinker credentials) : base(credentials) => linker = new RabbitLinkerWs(credentials);
 
+        /// <summary>A failure to open either socket (the part's client gives up on an open after 10 s by cancelling)
+        /// becomes the connect's error.</summary>
         internal override bool Connect(CancellationToken token, out string error)
         {
-            if (!base.Connect(token, out error))
-                return false;
             try
             {
-                return linker.Connect(token, out error);
+                return base.Connect(token, out error) && linker.Connect(token, out error);
             }
             catch (Exception ex)
             {
