@@ -25,5 +25,26 @@ namespace a
         internal static string 냴() => "{냴}";
         internal static string 냖() => "{냖}";
         internal static string 냄() => "{냄}";
+        internal static string 낚() => "{낚}";
+        internal static string 날() => "{날}";
+        internal static string 낦() => "{낦}";
+        internal static string 남() => "{남}";
+        internal static string 낸() => "{낸}";
+        internal static string 낺() => "{낺}";
+        internal static string 낽() => "{낽}";
+        internal static string 냇() => "{냇}";
+        internal static string 냚() => "{냚}";
+        internal static string 냧() => "{냧}";
+        internal static string 냵() => "{냵}";
+        internal static string 냸() => "{냸}";
+        internal static string 넁() => "{넁}";
+        internal static string 넏() => "{넏}";
+        internal static string 낕() => "{낕}";
+        internal static string 낢() => "{낢}";
+        internal static string 낶() => "{낶}";
+        internal static string 낾() => "{낾}";
+        internal static string 낓() => "{낓}";
+        internal static string 낻() => "{낻}";
+        internal static string 낒낚() => "{낒낚}";
     }
 }

@@ -6,12 +6,13 @@ global using QuavaBexMarket = 냂.MarketInfo;
 global using RabbitSymbol = 냂.MarketInfo;
 global using 냂낧 = 냂.MarketInfo;
 global using 냂낖 = 냂.ChartResolution;
-// A market's best bid and ask (the quotes channel, and the quote QuavaBexSymbolSubscription keeps from the market
-// statistics) is the part's BestQuote.
+// A market's best bid and ask (the quote QuavaBexSymbolSubscription keeps from the market statistics) is the part's
+// BestQuote.
 global using QuavaBexQuote = 냂.BestQuote;
 global using TradingPlatform.BusinessLayer.Utils;
 global using MarketInfo = 냂.MarketInfo;
 global using QuavaBexConverters = 냂.Converter;
+global using QuavaBexConverter = 냂.Converter;
 global using QuavaBexPrivateDataBase = 냂.AccountProfile;
 global using IQuavaBexTimedResponse = 냂.ITimedItem;
 global using IRabbitTimeItem = 냂.ITimedItem;
@@ -35,6 +36,8 @@ global using RabbitWsRequest = QuaroTro.API.Messages.SubscriptionRequest;
 global using RabbitWsSubscribe = QuaroTro.API.Messages.ChannelPayload;
 global using 냂낔 = QuaroTro.API.IPlatformDependentVendorIntegration;
 global using QuavaBexIntegationBalanceCalculator = 냂.QuavaBexBalanceCalculator;
+// The private stream's raw-message handler is the part's stream delegate (IVendorWSInterface.cs).
+global using RawMessageHandler = 냂.JsonMessageHandler;
 using System.Text.Json;
 using QuaroTro.API.Infrastructure;
 using QuaroTro.API.Messages;
@@ -75,7 +78,6 @@ namespace QuaroTro.API
     internal delegate void OnPositionCallback(QuavaBexOpenPosition position);
     internal delegate void OnProfileCallback(RabbitProfile profile);
     internal delegate void OnTradeCallback(RabbitFill fill);
-    internal delegate void RawMessageHandler(ref JsonElement message, string rawMessage, string channel, bool ignore);
 
     /// <summary>The hidden routes, parameter and channel names of the private API: markers.</summary>
     internal static class RabbitStrings
@@ -212,13 +214,13 @@ namespace QuaroTro.API
 
         internal QuavaBexService(RabbitLinker credentials) : base(credentials) => linker = new RabbitLinkerWs(credentials);
 
+        /// <summary>A failure to open either socket (the part's client gives up on an open after 10 s by cancelling)
+        /// becomes the connect's error.</summary>
         internal override bool Connect(CancellationToken token, out string error)
         {
-            if (!base.Connect(token, out error))
-                return false;
             try
             {
-                return linker.Connect(token, out error);
+                return base.Connect(token, out error) && linker.Connect(token, out error);
             }
             catch (Exception ex)
             {
