@@ -33,6 +33,9 @@ public enum DateTimeRangeType
     // the DOM sessions' ranges (007 Plugins/Shared/DomSessions): a period back from now; the calendar period holding now
     Continuous = Backward,
     Broken = Current,
+    // the DOM volume-analysis column's ranges (007 src/_/__.7.cs): a period back from now; the trading session holding now
+    Last = Backward,
+    CurrentTradingSession = 51,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

@@ -22,6 +22,7 @@ public class DomControlTestVendor : Vendor
     public readonly List<string> Cancelled = new();
     public readonly List<ModifyOrderRequestParameters> Modified = new();
     public readonly List<string> Closed = new();
+    public readonly List<Last> History = new();
     private readonly Dictionary<string, (double Bid, double Ask)> quotes = new();
     private int lastId;
 
@@ -51,6 +52,13 @@ public class DomControlTestVendor : Vendor
 
     public void SendTrade(string id, double price, double size, AggressorFlag side)
         => this.PushMessage(new Last(id, price, size, DateTime.UtcNow) { AggressorFlag = side });
+
+    public override IList<IHistoryItem> LoadHistory(HistoryRequestParameters parameters)
+    {
+        lock (this.History)
+            return this.History.Where(l => l.SymbolId == parameters.SymbolId && l.Time >= parameters.FromTime && l.Time <= parameters.ToTime)
+                .Select(l => (IHistoryItem)new HistoryItemLast(l)).ToList();
+    }
 
     public void SendPosition(string symbolId, string positionId, Side side, double quantity, double openPrice)
         => this.PushMessage(new MessageOpenPosition(symbolId) { PositionId = positionId, AccountId = ACCOUNT_ID, Side = side, Quantity = quantity, OpenPrice = openPrice, OpenTime = DateTime.UtcNow });
@@ -634,5 +642,58 @@ public class DomControlTests
 
         Assert.Equal(4, MenuItems());
         Assert.Equal(1, column.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, row.X, model.PriceToPixel(column.Rectangle.Top, 100.5) + 3, 0)).Count());
+    }
+
+    // The DOM's volume-analysis columns are src/_'s volume profile of a range (냤냛): shown, the volume column adds up
+    // the trades of its range (the last day) from the symbol's history, and each price's bar is as wide as its share of
+    // the greatest: 6 lots at 100 fill the column, 2 at 99.5 a third of it, none at 99 nothing.
+    [Fact]
+    public void Dom_control_volume_analysis_column_draws_the_volume_traded_at_each_price_from_the_history()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMV" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        lock (vendor.History)
+            vendor.History.AddRange([new Last(id, 100, 4, DateTime.UtcNow.AddHours(-2)) { AggressorFlag = AggressorFlag.Buy },
+                new Last(id, 100, 2, DateTime.UtcNow.AddHours(-1)) { AggressorFlag = AggressorFlag.Sell }, new Last(id, 99.5, 2, DateTime.UtcNow.AddHours(-1)) { AggressorFlag = AggressorFlag.Sell }]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        var column = Field<ScalperColumnRendererBase>(control, "volumeAnalysisRenderer2");
+        var settings = column.Settings;
+        // the volume colours (text black, bar green), no point of control or value area of their own colours
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{ScalperResource.ProfilePositiveDeltaColor}").Value = new PairColor(Color.Black, Color.Green, null, null);
+        settings.OfType<SettingItemPairColor>().Single(i => i.Name == "{ScalperResource.ProfileVolumeColor}").Checked = false;
+        settings.Single(i => i.Name == "{ScalperResource.ProfileShowValueArea}").Value = false;
+        settings.Single(i => i.Name == "{ScalperResource.ShowVolumeProfile}2").Value = true;
+        column.Settings = settings;
+        typeof(DOMControl).GetMethod("LayoutRenderers", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, null);
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        Assert.True(SpinWait.SpinUntil(() =>
+        {
+            column.TickAsync();
+            return column.TotalValue == 8;
+        }, 60000));
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+
+        using var bitmap = new Bitmap(600, 400);
+        using (var gr = Graphics.FromImage(bitmap))
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        // the columns of the row's bar: where green stands out in the row
+        int Bar(double price)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X, column.Rectangle.Width).Count(x => Enumerable.Range(top + 1, model.Tick_HeightPixel - 2)
+                .Select(y => bitmap.GetPixel(x, y)).Any(c => c.G - (c.R + c.B) / 2 > 60));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.Equal((column.Rectangle.Width / 3, 0), (Bar(99.5), Bar(99)));
+        Assert.InRange(Bar(100), column.Rectangle.Width - 2, column.Rectangle.Width);
     }
 }

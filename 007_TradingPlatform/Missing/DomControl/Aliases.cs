@@ -35,3 +35,5 @@ global using IClientColumn = 너.너냄;
 global using ScalperLiquidityChangesRendererBase = 냤.냤냥;
 // The DOM's comment column is src/_'s price notes column 냤낝 (__.2.2.cs on __.3.2.cs's 냤낛) (cols20).
 global using OrderCommentRenderer = 냤.냤낝;
+// The DOM's volume-analysis columns are src/_'s volume profile of a range 냤냛 (__.7.cs) (cols20b).
+global using VolumeAnalysisRenderer = 냤.냤냛;

@@ -224,9 +224,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         Restore
     }
 
-    /// <summary>One volume-analysis value per price (volume, buy/ask volume, sell/bid volume, delta, trades) from the
-    /// symbol's trades since the column was calculated.</summary>
-    public class VolumeAnalysisRenderer : ScalperColumnRenderer
+    /// <summary>The volume-analysis column in its table form: one volume-analysis value per price (volume, buy/ask volume,
+    /// sell/bid volume, delta, trades) from the symbol's trades since the column was calculated.</summary>
+    public class ScalperVolumeAnalysisRenderer : ScalperColumnRenderer
     {
         protected readonly ConcurrentDictionary<double, (double Buy, double Sell, int Trades)> Levels = new();
         private ConcurrentDictionary<double, (double Buy, double Sell, int Trades)> cached;
@@ -236,9 +236,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
 
         public int UniqueID { get; set; }
 
-        public VolumeAnalysisRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
+        public ScalperVolumeAnalysisRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, VolumeAnalysisField field, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
         {
             ContentAligment = NativeAlignment.Right;
+            FieldType = field;
         }
 
         public void Refresh(VolumeAnalysisRefreshMode mode)
@@ -316,15 +317,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
                 subscribed.NewLast -= OnLast;
             subscribed = null;
             base.Dispose();
-        }
-    }
-
-    /// <summary>The volume-analysis column in its table form (one field, values kept across resets).</summary>
-    public class ScalperVolumeAnalysisRenderer : VolumeAnalysisRenderer
-    {
-        public ScalperVolumeAnalysisRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, VolumeAnalysisField field, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
-        {
-            FieldType = field;
         }
 
         public void ResetCache() => ResetVolumeAnalysis();

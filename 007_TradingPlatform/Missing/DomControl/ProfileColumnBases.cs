@@ -35,6 +35,9 @@ namespace 냤
         /// <summary>The header text the column names itself by (a hidden-table marker here).</summary>
         public string DefaultHeaderText { get; set; }
 
+        /// <summary>The column's data is being loaded (cols20b).</summary>
+        public virtual bool IsLoading => false;
+
         /// <summary>The column has a total in the total bar.</summary>
         public bool EnabledTotal { get; set; } = true;
 

@@ -18,7 +18,7 @@ namespace 냤
 	/// <summary>
 	/// Scalper item: volume profile for symbol (target = symbol) based on selected range and field type.
 	/// </summary>
-	class 냤냛 : 냤낼
+	partial class 냤냛 : 냤낼
 	{
 		public override string ColumnId => "929A57A4-33E3-497F-8B62-007C32C5297C";
 

@@ -26,6 +26,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         internal static VolumeAnalysisSortedItem 낿(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice, bool includeEmptyLevels, double tickSize)
             => Create(data, field, useAbsoluteExtremes, maxPrice, minPrice, includeEmptyLevels, tickSize);
 
+        /// <summary>The levels held (no empty ones), as the DOM's volume-analysis column asks (cols20b).</summary>
+        internal static VolumeAnalysisSortedItem 낿(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice)
+            => Create(data, field, useAbsoluteExtremes, maxPrice, minPrice, false, double.NaN);
+
+        /// <summary>The value area's bottom and top level indices (the DOM's volume-analysis column, cols20b).</summary>
+        internal 난.난낵 낿(double percent)
+        {
+            var range = this.result.GetValueInPercent(percent);
+            return new 난.난낵(range.BottomPriceIndex, range.TopPriceIndex);
+        }
+
         /// <summary>The value area holding the share of the total (0.7 or 70: seventy per cent).</summary>
         public VolumeAreaItem GetVolumeAreaItem(double percent)
         {
