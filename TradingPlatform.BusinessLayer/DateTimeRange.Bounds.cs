@@ -36,6 +36,8 @@ public enum DateTimeRangeType
     // the DOM volume-analysis column's ranges (007 src/_/__.7.cs): a period back from now; the trading session holding now
     Last = Backward,
     CurrentTradingSession = 51,
+    // the DOM volume-profile table's default: the calendar period holding now, from its start on (cols20b)
+    Forward = Current,
 }
 
 /// <summary>The From/To form of the range the date-range picker reads and sets.</summary>

@@ -28,6 +28,7 @@ public enum SettingItemValueChangingBehavior
     WindowChange = WithConfirmation, // the notification center's category filter: applied with the window's changes (h/notif)
     Disallow = Forbidden, // 046's historical symbol settings: its owner applies the values (h/sessions)
     Interval = OnLostFocus, // 046's price statistic filter: applied when the editing ends (h/tpo)
+    OnlyWhenDropDownIsClosing = OnLostFocus, // 007's DOM volume-profile table: applied when the editing ends (cols20b)
     Ignored = WithConfirmation, // 007's DOM volume-analysis column's range and session: no behaviour of their own, applied with the settings (cols20b)
     RecreateControlsAndUpdateData = Immediately, // 007's DOM last-trade column's mode: applied as soon as chosen (cols20)
     Int100Behavior = OnLostFocus, // the forward curve's contract count (an integer editor): applied when the editing ends (h/fwd)

@@ -7,8 +7,8 @@ namespace TradingPlatform.BusinessLayer
         public readonly struct NamedOnly { }
 
         /// <summary>A text with the drawing tools' named options (default when missing, key prefix, localization
-        /// group key, the negative-default marker, the localization provider, a suffix of the key (the DOM columns' header texts)); shown as written (no tables here), like the other overloads.</summary>
-        public static string _(string key, string defValue = null, string prefix = null, string locKey = null, string negative = null, string providerName = null, string suffix = null, params NamedOnly[] namedOnly) => key;
+        /// group key, the negative-default marker, the localization provider, a suffix of the key (the DOM columns' header texts), the localization levels (the DOM volume-profile table)); shown as written (no tables here), like the other overloads.</summary>
+        public static string _(string key, string defValue = null, string prefix = null, string locKey = null, string negative = null, string providerName = null, string suffix = null, string levels = null, params NamedOnly[] namedOnly) => key;
 
         /// <summary>The drawing tools' localization group of toolbar and hotkey texts (held hidden: a marker).</summary>
         public const string ToolbarAndHotkeysTranslationKey = "{loc.ToolbarAndHotkeysTranslationKey}";

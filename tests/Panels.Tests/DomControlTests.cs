@@ -696,4 +696,55 @@ public class DomControlTests
         Assert.Equal((column.Rectangle.Width / 3, 0), (Bar(99.5), Bar(99)));
         Assert.InRange(Bar(100), column.Rectangle.Width - 2, column.Rectangle.Width);
     }
+
+    // The DOM's volume-profile table is src/_'s SimpleVolsProfileColumn: shown, it draws the core's volume profile of
+    // its range (the day so far) from the symbol's history as a footprint: the price bought at (its field, Ask) is filled,
+    // a price never traded is not.
+    [Fact]
+    public void Dom_control_volume_profile_table_draws_the_footprint_of_the_history_trades()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMF" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        lock (vendor.History)
+            vendor.History.Add(new Last(id, 100, 4, DateTime.UtcNow.Date.AddTicks((DateTime.UtcNow - DateTime.UtcNow.Date).Ticks / 2)) { AggressorFlag = AggressorFlag.Buy });
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        var column = Field<ScalperColumnRendererBase>(control, "volumeAnalysisTableRenderer");
+        column.Visible = true;
+        typeof(DOMControl).GetMethod("LayoutRenderers", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, null);
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+
+        using var bitmap = new Bitmap(600, 400);
+        void Draw()
+        {
+            using var gr = Graphics.FromImage(bitmap);
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+        }
+        // the column as drawn before its profile is loaded; then the pixels of a row that differ from it
+        Draw();
+        using var before = (Bitmap)bitmap.Clone();
+        int Drawn(double price)
+        {
+            int top = model.PriceToPixel(column.Rectangle.Top, price);
+            return Enumerable.Range(column.Rectangle.X + 1, column.Rectangle.Width - 2).Count(x => Enumerable.Range(top + 1, model.Tick_HeightPixel - 2)
+                .Any(y => bitmap.GetPixel(x, y) != before.GetPixel(x, y)));
+        }
+        Assert.True(column.Rectangle.Width > 0);
+        Assert.True(SpinWait.SpinUntil(() =>
+        {
+            column.TickAsync();
+            Draw();
+            return Drawn(100) > 0;
+        }, 60000));
+        Assert.Equal(0, Drawn(99));
+    }
 }

@@ -37,3 +37,7 @@ global using ScalperLiquidityChangesRendererBase = 냤.냤냥;
 global using OrderCommentRenderer = 냤.냤낝;
 // The DOM's volume-analysis columns are src/_'s volume profile of a range 냤냛 (__.7.cs) (cols20b).
 global using VolumeAnalysisRenderer = 냤.냤냛;
+// The volume-analysis columns' reload kinds (냤냛's ReloadType) are SimpleVolsProfileColumn's 너낓; the DOM's volume-profile
+// table is src/_'s SimpleVolsProfileColumn (cols20b).
+global using ReloadType = 너.너낓;
+global using ScalperVolumeAnalysisRenderer = 냤.SimpleVolsProfileColumn;

@@ -1,7 +1,6 @@
 // DOM control (h/domcontrol): the DOM ladder's other columns, written from DOMControl's calls (absent from the
 // repository): price, other accounts' order comments, recent trade sizes (from the model's recent-trades cache), cumulative book changes
-// (from its liquidity-changes cache) and the volume-analysis columns (trades per price since the column was
-// (re)calculated).
+// (from its liquidity-changes cache) and the volume-analysis columns' refresh modes (the columns are src/_'s since cols20b).
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -222,105 +221,5 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
     {
         Calc,
         Restore
-    }
-
-    /// <summary>The volume-analysis column in its table form: one volume-analysis value per price (volume, buy/ask volume,
-    /// sell/bid volume, delta, trades) from the symbol's trades since the column was calculated.</summary>
-    public class ScalperVolumeAnalysisRenderer : ScalperColumnRenderer
-    {
-        protected readonly ConcurrentDictionary<double, (double Buy, double Sell, int Trades)> Levels = new();
-        private ConcurrentDictionary<double, (double Buy, double Sell, int Trades)> cached;
-        private Symbol subscribed;
-
-        public VolumeAnalysisField FieldType { get; set; }
-
-        public int UniqueID { get; set; }
-
-        public ScalperVolumeAnalysisRenderer(ScalperGeneralSettings settings, DOMDataModelBase model, VolumeAnalysisField field, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
-        {
-            ContentAligment = NativeAlignment.Right;
-            FieldType = field;
-        }
-
-        public void Refresh(VolumeAnalysisRefreshMode mode)
-        {
-            if (mode == VolumeAnalysisRefreshMode.Restore)
-            {
-                RestoreAnalysisFromCache();
-                return;
-            }
-            var symbol = Level2Model?.Symbol;
-            if (subscribed != symbol)
-            {
-                if (subscribed != null)
-                    subscribed.NewLast -= OnLast;
-                subscribed = symbol;
-                if (subscribed != null)
-                    subscribed.NewLast += OnLast;
-            }
-            ResetVolumeAnalysis();
-        }
-
-        private void OnLast(Symbol symbol, Last last)
-        {
-            if (double.IsNaN(last.Price) || double.IsNaN(last.Size))
-                return;
-            var price = symbol.RoundPriceToTickSize(last.Price, DomModel?.CustomTickSize ?? double.NaN);
-            var buy = last.AggressorFlag == AggressorFlag.Buy;
-            Levels.AddOrUpdate(price, _ => buy ? (last.Size, 0, 1) : (0, last.Size, 1), (_, v) => buy ? (v.Buy + last.Size, v.Sell, v.Trades + 1) : (v.Buy, v.Sell + last.Size, v.Trades + 1));
-        }
-
-        /// <summary>Starts over (the previous values are kept to restore).</summary>
-        public void ResetVolumeAnalysis()
-        {
-            cached = new ConcurrentDictionary<double, (double, double, int)>(Levels);
-            Levels.Clear();
-        }
-
-        public void RestoreAnalysisFromCache()
-        {
-            if (cached == null)
-                return;
-            foreach (var level in cached)
-                Levels.AddOrUpdate(level.Key, level.Value, (_, v) => (v.Buy + level.Value.Buy, v.Sell + level.Value.Sell, v.Trades + level.Value.Trades));
-            cached = null;
-        }
-
-        public void OnCustomTickSizeChanged() => Refresh(VolumeAnalysisRefreshMode.Calc);
-
-        protected double ValueOf((double Buy, double Sell, int Trades) level) => FieldType switch
-        {
-            VolumeAnalysisField.Ask or VolumeAnalysisField.BuyVolume => level.Buy,
-            VolumeAnalysisField.Bid or VolumeAnalysisField.SellVolume => level.Sell,
-            VolumeAnalysisField.Delta or VolumeAnalysisField.Delta_bid_ask => level.Buy - level.Sell,
-            VolumeAnalysisField.Trades => level.Trades,
-            _ => level.Buy + level.Sell
-        };
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            if (item == null || !Levels.TryGetValue(item.Price, out var level))
-                return null;
-            var value = ValueOf(level);
-            return value == 0 ? null : (value < 0 ? "-" : string.Empty) + FormatQuantity(Math.Abs(value));
-        }
-
-        public override void Localize()
-        {
-            base.Localize();
-            ToolTip = FieldType.ToString();
-        }
-
-        public override void Dispose()
-        {
-            if (subscribed != null)
-                subscribed.NewLast -= OnLast;
-            subscribed = null;
-            base.Dispose();
-        }
-
-        public void ResetCache() => ResetVolumeAnalysis();
-
-        public void RestoreCachedValues() => RestoreAnalysisFromCache();
     }
 }

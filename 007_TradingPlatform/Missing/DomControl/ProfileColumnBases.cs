@@ -35,6 +35,11 @@ namespace 냤
         /// <summary>The header text the column names itself by (a hidden-table marker here).</summary>
         public string DefaultHeaderText { get; set; }
 
+        /// <summary>The column's visibility is offered in its settings; its total can be filtered (cols20b).</summary>
+        public bool AllowManageVisibility { get; set; }
+
+        public bool AllowTotalFiltration { get; set; }
+
         /// <summary>The column's data is being loaded (cols20b).</summary>
         public virtual bool IsLoading => false;
 

@@ -2,9 +2,10 @@
 // stands on and lacks, written from it: its base 냤낼 (a DOM column on 냤냒 with the last trade's size drawn on the last
 // price's row, 낿, when ShowLTS), the colour processor 난냷 (a value threshold past which a level takes its own colours),
 // the bar alignment, the reload kinds, the cell colouring kinds, the standard ranges 너낶 and the setting keys
-// ScalperResource (a hidden table: markers made from each name). The control calls the column by the written
-// renderer's names (Refresh, ResetVolumeAnalysis, RestoreAnalysisFromCache, OnCustomTickSizeChanged): the column's own
-// reloads under them.
+// ScalperResource (a hidden table: markers made from each name), and the reload kind 너낓 (냤냛's ReloadType) of the
+// volume-profile table SimpleVolsProfileColumn. The control calls both by the written renderers' names (Refresh,
+// ResetVolumeAnalysis/ResetCache, RestoreAnalysisFromCache/RestoreCachedValues, OnCustomTickSizeChanged): the columns'
+// own reloads under them.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -24,10 +25,6 @@ namespace 냤
         protected 냤낼(ScalperGeneralSettings settings, DOMDataModelBase model, IModifierKeys modifierKeys) : base(settings, model, modifierKeys)
         {
         }
-
-        public bool AllowManageVisibility { get; set; }
-
-        public bool AllowTotalFiltration { get; set; }
 
         /// <summary>The last trade's size is drawn on the last price's row.</summary>
         public bool ShowLTS { get; set; }
@@ -95,6 +92,26 @@ namespace 냤
         }
     }
 
+    /// <summary>The control's calls of the volume-profile table (the written renderer's names): a refresh recalculates the
+    /// profiles (a restore reloads them from the vendor), a reset counts from now on, a restore of the reset the whole
+    /// range again.</summary>
+    internal partial class SimpleVolsProfileColumn
+    {
+        public void Refresh(TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.VolumeAnalysisRefreshMode mode)
+        {
+            if (mode == TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.VolumeAnalysisRefreshMode.Restore)
+                ReloadAll();
+            else
+                Reload();
+        }
+
+        public void ResetCache() => Update();
+
+        public void RestoreCachedValues() => Reload();
+
+        public void OnCustomTickSizeChanged() => Reload();
+    }
+
     /// <summary>The control's calls of the volume-analysis column: a refresh recalculates the range (a restore reloads it
     /// from the vendor), a reset counts from now on, a restore of the reset counts the whole range again.</summary>
     internal partial class 냤냛
@@ -113,17 +130,6 @@ namespace 냤
     {
         Left,
         Right,
-    }
-
-    /// <summary>The kinds of a reload, the stronger the greater: new trades from the last reload on (Local), from now on
-    /// (Update), the whole range (Full), the whole range reloaded from the vendor (Global).</summary>
-    internal enum ReloadType
-    {
-        None,
-        Local,
-        Update,
-        Full,
-        Global,
     }
 
     /// <summary>How a field's levels are coloured: as volumes, as one side's volumes, or as deltas (by their sign).</summary>
@@ -209,6 +215,23 @@ namespace 난
 
 namespace 너
 {
+    /// <summary>The kinds of a volume-analysis column's reload (ReloadType in __.7.cs), the stronger the greater: new
+    /// trades from the last reload on (Local), from now on (Update), the whole range (Full), the whole range reloaded
+    /// from the vendor (Global).</summary>
+    internal enum 너낓
+    {
+        None,
+        Local,
+        Update,
+        Full,
+        Global,
+        낒냶냓 = None,
+        낒냶냌 = Local,
+        낒냶냷 = Update,
+        낒냶냊 = Full,
+        낒냶냛 = Global,
+    }
+
     /// <summary>The ranges a volume-analysis column offers, and the current trading session's.</summary>
     internal interface 너낶
     {

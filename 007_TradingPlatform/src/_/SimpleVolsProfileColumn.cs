@@ -11,7 +11,7 @@ using TradingPlatform.PresentationLayer;
 
 namespace 냤
 {
-    class SimpleVolsProfileColumn : 냤냒, 너.너낶
+    partial class SimpleVolsProfileColumn : 냤냒, 너.너낶
     {
         public override string ColumnId { get => g.qf.납낽(); }
         public override bool Visible
@@ -228,7 +228,7 @@ namespace 냤
             this.footprint.OnThemeChanged();
         }
 
-        private 난.난낶 GetColorsForPrice(double price)
+        private LevelColors GetColorsForPrice(double price)
         {
             var defaultForeColor = System.Drawing.Color.Empty;
             var defaultBackColor = System.Drawing.Color.Empty;
@@ -325,7 +325,7 @@ namespace 냤
                 });
 
                 // Visuals
-                var visualSettings = this.footprint.낭(300);
+                var visualSettings = this.footprint.GetSettings(300);
                 var visualGroup = visualSettings.FirstOrDefault(a => a is SettingItemGroup) as SettingItemGroup;
                 // The named visual item's children are hidden and shown separately, as for the
                 // range selector.

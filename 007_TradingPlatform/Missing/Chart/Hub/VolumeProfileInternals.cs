@@ -47,7 +47,8 @@ namespace VolumeProfileInternals
 
         /// <summary>
         /// The levels of <paramref name="data"/> between <paramref name="minPrice"/> and <paramref name="maxPrice"/>
-        /// (NaN or non-positive bounds: no bound); with <paramref name="includeEmptyLevels"/> the missing ticks between
+        /// (NaN, non-positive or the unset double.MaxValue bounds: no bound, so the renderer's untouched MinPrice/MaxPrice
+        /// take in every level); with <paramref name="includeEmptyLevels"/> the missing ticks between
         /// the lowest and highest level are added as empty levels.
         /// </summary>
         public static FilteredResult Create(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double minPrice, double maxPrice, bool includeEmptyLevels, double tickSize)
@@ -56,7 +57,7 @@ namespace VolumeProfileInternals
             if (data?.PriceLevels == null || data.PriceLevels.Count == 0)
                 return result;
 
-            bool hasMin = !double.IsNaN(minPrice) && minPrice > 0;
+            bool hasMin = !double.IsNaN(minPrice) && minPrice > 0 && minPrice < double.MaxValue;
             bool hasMax = !double.IsNaN(maxPrice) && maxPrice > 0;
             foreach (var pair in data.PriceLevels.OrderBy(p => p.Key))
             {
