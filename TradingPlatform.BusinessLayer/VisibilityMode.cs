@@ -51,11 +51,10 @@ public enum VisibilityMode
     OnlyShow = VisibleInOnlyEditMode + 10,
     // the chart's per-window settings groups: kept in settings, their items not shown (h/chartC)
     HiddenChildNodes = HiddenInGUI,
-    // 007's DOM volume-profile table (cols20b): a setting whose child items are kept in settings, not shown under it
-    SeparateAndHideChildItems = HiddenInGUI,
     CategoryOnly = 400, // the alert line's settings shown only in their category (h/chartD)
     DisplayOnly = 401, // the Gann fan's settings shown, not edited (h/chartD)
     Drawing = 402, // the text tool's settings shown while drawing (h/chartD)
+    SeparateAndHideChildItems = 403, // 007's DOM volume-profile table: a group shown on its own, its child items not under it (cols20b)
     // the chart renderers' names (h/chartE): shown by default; hidden; shown only in the custom (full) settings form;
     // shown only where the layout of the settings is edited
     HideItem = Hidden,
