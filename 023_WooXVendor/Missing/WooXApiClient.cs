@@ -7,13 +7,13 @@ namespace WooXVendor
     /// </summary>
     internal partial class WooXApiClient
     {
-        public WooXApiClient(ConnectionConfiguration configuration)
+        public WooXApiClient(Core.WooXConnectionSettings configuration)
         {
             this.Configuration = configuration;
             this.Connector = new Connection.WooXConnector(configuration);
         }
 
-        internal ConnectionConfiguration Configuration { get; }
+        internal Core.WooXConnectionSettings Configuration { get; }
 
         internal Connection.WooXConnector Connector { get; }
     }

@@ -135,7 +135,7 @@ namespace WooXVendor
 
             // The accessor and the inner vendor are created anew on every Connect, replacing any
             // previous instance held in the field.
-            var tradingApiAccessor = new WooXApiClient(ConnectionConfiguration.Create(applicationId, apiKey, secretKey, NON_TRADING_SETTINGS, parameters));
+            var tradingApiAccessor = new WooXApiClient(Core.WooXConnectionSettings.Create(applicationId, apiKey, secretKey, NON_TRADING_SETTINGS, parameters));
             this.vendor = new WooXInternalVendor(tradingApiAccessor, pnlBasisPriceType, pnlPercentCalculationType, NON_TRADING_SETTINGS);
             // Messages raised by the inner vendor reach the platform only through this
             // subscription. It is made before Connect so that messages raised while connecting are

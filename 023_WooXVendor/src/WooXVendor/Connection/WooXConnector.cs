@@ -23,7 +23,7 @@ namespace WooXVendor.Connection
 {
 	internal class WooXConnector : IWooXMarketTopicTypeParser, ISymbolSubscriptionOwner
 	{
-		public WooXConnector(ConnectionConfiguration settings)
+		public WooXConnector(WooXConnectionSettings settings)
 		{
 			this.waiters = global::WooXConnector.WooXRateLimits.Instance;
 			this.settings = settings;
@@ -738,7 +738,7 @@ namespace WooXVendor.Connection
 			return new WooXStreamConnectionAdapter(this.serializerSettings, this, null);
 		}
 
-		private readonly ConnectionConfiguration settings;
+		private readonly WooXConnectionSettings settings;
 		protected readonly JsonSerializer serializer;
 		protected readonly JsonSerializerSettings serializerSettings;
 		private readonly WooXStreamListener streamListener;

@@ -1,10 +1,16 @@
 namespace WooXVendor.Core 
 {
+	using IBalanceCalculator = global::TradingPlatform.BusinessLayer.IBalanceCalculator;
+	using BalanceCollection = global::WooXVendor.Models.WooXBalances;
+	using TokenBalance = global::WooXConnector.Models.WooXBalanceItem;
+	using TokenInfo = global::Unbroken.WooXVendor.ClientGetCoinMarginRatioData;
+	using PositionInfo = global::WooXVendor.Models.Private.WooXPositionInfo;
+
 	/// <summary>
 	/// Sets each position's AvailableBalance from holdings, outstanding orders, interest and the
 	/// account-wide collateral figures returned by the context.
 	/// </summary>
-	internal class AccountInfoBalanceCalculator : Common.IBalanceCalculator, System.IDisposable
+	internal class AccountInfoBalanceCalculator : IBalanceCalculator, System.IDisposable
 	{
 		private const string SettlementAsset = "USDT";
 
@@ -17,7 +23,7 @@ namespace WooXVendor.Core
 
 		public void Calculate(BalanceCollection balances)
 		{
-			foreach (System.Collections.Generic.KeyValuePair<string, TokenBalance> pair in balances.Positions)
+			foreach (System.Collections.Generic.KeyValuePair<string, TokenBalance> pair in balances.Balances)
 			{
 				TokenBalance balance = pair.Value;
 				TokenInfo tokenInfo;
@@ -32,7 +38,7 @@ namespace WooXVendor.Core
 				double outstanding = System.Math.Abs(pair.Value.OutstandingHolding.Value);
 				// Account info is fetched again for each position; a null result stops the whole
 				// pass, not just this entry.
-				Common.AccountInfoResponse<AccountInfoItem[]> accountInfo = this.context.GetAccountInfo();
+				global::Unbroken.WooXVendor.ClientPositionsData<PositionInfo[]> accountInfo = this.context.GetAccountInfo();
 				if (accountInfo == null)
 				{
 					return;
@@ -41,7 +47,7 @@ namespace WooXVendor.Core
 				{
 				    // Unrealized PnL summed over positions, e.g. mark 105, settle 100, holding 2
 				    // gives 10. An empty position list sums to 0, never null.
-				    double? exposureNotionalsum = System.Linq.Enumerable.Sum<Common.PositionInfo>(this.context.GetPositions(tokenInfo), delegate(Common.PositionInfo position) { return (position.MarkPrice - position.SettlePrice) * position.Holding; });
+				    double? exposureNotionalsum = System.Linq.Enumerable.Sum<PositionInfo>(this.context.GetPositions(tokenInfo), delegate(PositionInfo position) { return (position.MarkPrice - position.SettlePrice) * position.Holding; });
                     // With a loss the PnL is not taken off the used collateral; with a profit it
                     // is. Total 1000, free 600, PnL 50 gives 350; PnL -50 gives 400.
                     double? methodamount = (exposureNotionalsum < 0d) ? (accountInfo.TotalCollateral - accountInfo.FreeCollateral) : (accountInfo.TotalCollateral - accountInfo.FreeCollateral - exposureNotionalsum);
@@ -90,7 +96,7 @@ namespace WooXVendor.Core
 	/// Two passes: the first sums account-wide collateral, debt and long exposure; the second uses
 	/// those totals to set each token's available balance, so the loops cannot be merged.
 	/// </summary>
-	internal class MarginRatioBalanceCalculator : Common.IBalanceCalculator, System.IDisposable
+	internal class MarginRatioBalanceCalculator : IBalanceCalculator, System.IDisposable
 	{
 		private readonly Common.IBalanceCalculationContext context;
 
@@ -105,7 +111,7 @@ namespace WooXVendor.Core
 			double borrowDebt = 0.0;
 			double longPosition = 0.0;
 
-			foreach (System.Collections.Generic.KeyValuePair<string, TokenBalance> pair in balances.Positions)
+			foreach (System.Collections.Generic.KeyValuePair<string, TokenBalance> pair in balances.Balances)
 			{
 				string symbol = pair.Key;
 				TokenBalance balance = pair.Value;
@@ -180,7 +186,7 @@ namespace WooXVendor.Core
 
 			double totalCollateral = borrowCollateral - borrowDebt;
 
-			foreach (System.Collections.Generic.KeyValuePair<string, TokenBalance> pair2 in balances.Positions)
+			foreach (System.Collections.Generic.KeyValuePair<string, TokenBalance> pair2 in balances.Balances)
 			{
 				string symbol2 = pair2.Key;
 				TokenBalance balance2 = pair2.Value;
