@@ -270,14 +270,15 @@ public class ChartTradingToolsTests
         var pnl = position.NetPnL ?? position.GrossPnL;
         Assert.True(pnl.Value > 0, pnl.Value.ToString());
         var (rectangle, text) = PositionPlate(tool, "additionalTextRectangle");
-        Assert.Equal(pnl.Format(), text);
+        // the P/L after its net/gross label (a hidden text: a marker)
+        Assert.EndsWith(" " + pnl.Format(), text);
         Assert.Equal(symbol.FormatQuantity(1, true), PositionPlate(tool, "textRectangle").Text);
         Assert.True(rectangle.Width > 0);
         Assert.InRange(rectangle.Top + rectangle.Height / 2, chart.MainWindow.PointsConverter.GetScreenY(99.5) - 4, chart.MainWindow.PointsConverter.GetScreenY(99.5) + 4);
     });
 
-    // A click on the plate's close glyph closes the position through the core (the confirmation is answered yes): the
-    // broker gets the close and the position's view leaves the chart.
+    // A click on the plate's close glyph opens the close-position screen on the position; submitting it closes the
+    // position through the core: the broker gets the close and the position's view leaves the chart.
     [Fact]
     public void The_plates_close_glyph_closes_the_position() => ChartPanelClassTests.Branded(() =>
     {
@@ -289,6 +290,16 @@ public class ChartTradingToolsTests
         var close = PositionPlate(Tool(chart, id), "closeGlyphController").Rectangle;
         Press(chart, close.Left + close.Width / 2, close.Top + close.Height / 2);
         Mouse(chart, "Up", close.Left + close.Width / 2, close.Top + close.Height / 2);
+        TradingPlatform.PresentationLayer.Plugins.ApplicationCommandOpenPlugin open;
+        lock (Headless.Commands)
+            open = Headless.Commands.OfType<TradingPlatform.PresentationLayer.Plugins.ApplicationCommandOpenPlugin>().Last(c => c.Name == "ClosePositionScreen");
+        Assert.Contains(Core.Instance.Positions.First(p => p.Id == id), open.Parameters.Values);
+
+        var screen = PanelTests.Open<OrderEntryPanel.ClosePositionScreen>(open.Name, open.Parameters);
+        var model = CustomSessionsManagerTests.Get<object>(screen, "ViewModel");
+        var submit = (System.Windows.Input.ICommand)typeof(OrderEntryPanel.ViewModels.ModifyScreens.PositionViewModel)
+            .GetProperty("SubmitCommand", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(model)!;
+        submit.Execute(null);
         Wait(() => Tool(chart, id) == null);
 
         Assert.Equal(id, Assert.Single(vendor.Closed, c => c == id));
@@ -301,6 +312,14 @@ public class ChartTradingToolsTests
     public void Dragging_a_take_profit_out_of_the_plate_places_a_closing_limit_order() => ChartPanelClassTests.Branded(() =>
     {
         var (chart, vendor, symbol) = TradingChart("CTP3");
+        // the closing order takes its time in force and parameters from the chart's embedded order entry
+        var entry = PanelTests.Open<OrderEntryPanel.EmbeddedOrderEntryPanel>("EmbeddedOrderEntry");
+        entry.PluginState = TradingPlatform.PresentationLayer.Plugins.PluginState.Populated;
+        entry.CurrentSymbol = symbol;
+        entry.CurrentAccount = chart.Model.Account;
+        entry.OnAsyncTimer();
+        var panel = CustomSessionsManagerTests.Get<ChartPanel.ChartPanel>(chart.EvnorixChartTradingToolsRenderer, "chartPanelContext");
+        typeof(ChartPanel.ChartPanel).GetMethod("EmbedOe", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, [entry]);
         vendor.Quote("CTP3", 100.5, 100.6);
         string id = vendor.OpenPosition("CTP3", Side.Buy, 99.5);
         Wait(() => Tool(chart, id) != null);
@@ -320,5 +339,6 @@ public class ChartTradingToolsTests
         Assert.Equal(1, placed.Quantity);
         Assert.Equal(symbol.RoundPriceToTickSize(chart.MainWindow.PointsConverter.GetDataY(target)), placed.Price, 2);
         Assert.True(placed.Price > 100.5);
+        entry.Dispose();
     });
 }

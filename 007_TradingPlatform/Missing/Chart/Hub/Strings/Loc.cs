@@ -25,4 +25,20 @@ internal static class Loc
     public const string _IN_FirstRay = "{Loc._IN_FirstRay}";
     public const string _IN_MiddleLine = "{Loc._IN_MiddleLine}";
     public const string _IN_SecondRay = "{Loc._IN_SecondRay}";
+    // the position view's texts (Mobile/…/TradingTools/Position.cs, h/mobpos20)
+    public const string GrossLabel = "{Loc.GrossLabel}";
+    public const string NetLabel = "{Loc.NetLabel}";
+    public const string NotAvailable = "{Loc.NotAvailable}";
+    public const string OffsetFormat = "{Loc.OffsetFormat}";
+    public const string OffsetLabel = "{Loc.OffsetLabel}";
+    public const string OrderConsolidation = "{Loc.OrderConsolidation}";
+    public const string PnL = "{Loc.PnL}";
+    public const string PointsLabel = "{Loc.PointsLabel}";
+    public const string Position = "{Loc.Position}";
+    public const string SL = "{Loc.SL}";
+    public const string TicksLabel = "{Loc.TicksLabel}";
+    public const string TP = "{Loc.TP}";
+    public const string TradingConfirmation = "{Loc.TradingConfirmation}";
+    public const string ViewInfoTooltip = "{Loc.ViewInfoTooltip}";
+    public const string WouldYouLikeToSendIt = "{Loc.WouldYouLikeToSendIt}";
 }

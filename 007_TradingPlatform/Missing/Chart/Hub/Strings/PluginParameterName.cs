@@ -4,6 +4,7 @@ internal static class PluginParameterName
 {
     public const string PositionSlTp = "{PluginParameterName.PositionSlTp}";
     public const string SenderOrderIdent = "{PluginParameterName.SenderOrderIdent}";
-    public const string SenderPositions = "{PluginParameterName.SenderPositions}";
+    // the key the screens it opens read their position or order under (046: ClosePositionScreen…, "PARAMETER")
+    public const string SenderPositions = "PARAMETER";
     public const string SenderPositionsFunc = "{PluginParameterName.SenderPositionsFunc}";
 }

@@ -6,6 +6,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum ColoringScheme
     {
         Side,
+        // the position view's name (h/mobpos20): one colour for each side, not by profit
+        Single = Side,
         PnL,
         // the P&L plate style's name (h/chartrest): coloured by profitability
         Profitability = PnL,

@@ -22,7 +22,7 @@ using ChartUtils = TradingPlatform.PresentationLayer.Renderers.Chart.Utils;
 
 namespace TradingPlatform.PresentationLayer.Mobile.Chart.Tools.Model.Chart.TradingTools
 {
-    class Position : ChartTradingTool
+    partial class PositionTradingToolView : ChartTradingTool
     {
         private const char SpaceSymbol = ' ';
 
@@ -53,7 +53,7 @@ namespace TradingPlatform.PresentationLayer.Mobile.Chart.Tools.Model.Chart.Tradi
 
         public override double SlTpComparePrice => position.CurrentPrice;
 
-        public Position(
+        public PositionTradingToolView(
             BusinessLayer.Position position,
             IGetOrderParameters orderParameters,
             ChartTradingToolsRenderer myRenderer,
