@@ -84,7 +84,8 @@ public class StrategyManagerPanelTests : IDisposable
 
     private Table Field(string name) => (Table)typeof(StrategyManagerPanel.StrategyManagerPanel).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(this.panel)!;
 
-    private static List<object> Column(Table table, int column) => table.RowsArray.Select(r => r.item.GetCellValue(column).value).ToList();
+    // a row the table is still adding may have no item yet (read as no value)
+    private static List<object> Column(Table table, int column) => table.RowsArray.Select(r => r?.item?.GetCellValue(column).value).ToList();
 
     private Strategy RunByButton(StrategyInfo info)
     {
