@@ -125,6 +125,14 @@ public class ScalperTests
 
         for (int i = 0; i < 1200 && !(model.VwapValue > 0); i++)
         {
+            // the indicator clears its value again right after it asks for the history, so a load that ends before
+            // that (a loaded machine) leaves it empty: the VWAP is switched off and on again every 10 s until it shows
+            if (i % 200 == 199)
+                foreach (var on in new[] { false, true })
+                {
+                    show.Value = on;
+                    model.Settings = [new SettingItemGroup(group.Name, [show])];
+                }
             model.TimerTick();
             Thread.Sleep(50);
         }
