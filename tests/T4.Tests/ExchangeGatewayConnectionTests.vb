@@ -21,7 +21,9 @@ Public Class ExchangeGatewayConnectionTests
         Dim loClient As Connection = Nothing
         Dim loPeer As Socket = Nothing
         Try
-            Dim loConfig As New Hashtable From {{"Type", psType}, {"HostAddress", "127.0.0.1:" & CType(loListener.LocalEndpoint, IPEndPoint).Port}, {"Timer", "1000"}}
+            ' No heartbeat timeout: a loaded machine can pass its three 1 s ticks with no data between the connect and the
+            ' first send, and the link then drops and connects again, past this one listener's accept.
+            Dim loConfig As New Hashtable From {{"Type", psType}, {"HostAddress", "127.0.0.1:" & CType(loListener.LocalEndpoint, IPEndPoint).Port}, {"Timer", "1000"}, {"MaxPendingHeartbeats", "0"}}
             loClient = Connection.CreateConnection(loConfig, False)
             Assert.NotNull(loClient)
             poSetup?.Invoke(loClient)
