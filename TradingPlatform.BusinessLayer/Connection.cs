@@ -64,6 +64,7 @@ public partial class Connection
             this.Vendor.NewMessage += this.OnVendorMessage;
 
             this.ReportProgress(10);
+            OAuthSignIn.Run(this.Settings, token);
             var result = this.Vendor.Connect(new ConnectRequestParameters { ConnectionSettings = this.Settings, CancellationToken = token, ConnectionId = this.Id });
             if (result == null || !result.Success)
                 return this.Fail(result ?? ConnectionResult.CreateFail());

@@ -9,12 +9,15 @@ namespace Panels.Tests;
 /// <summary>
 /// Test harness in place of 032's window and browser and 037's host: any interface member answers a default (an
 /// interface or plain-class result is another headless object or a new instance), the browser keeps the element handlers the panel registers so a test
-/// can click, a page query is answered with no value, and a message box is answered Yes.
+/// can click, a page query is answered with no value, and a message box is answered Yes. Handlers of .NET events (a
+/// browser control's loaded event) are kept for RaiseEvent, and the addresses a browser control loads are listed.
 /// </summary>
 public class Headless : DispatchProxy
 {
     public readonly Dictionary<(string Id, string Event), JavaScriptHandler> Handlers = new();
     public readonly List<(string Id, HtmlAction Action, string Value)> Updates = new();
+    public readonly Dictionary<string, Delegate> Events = new();
+    public readonly List<string> Loads = new();
     public static readonly List<string> Messages = new();
     /// <summary>The application commands plugins send to the host (e.g. open a plugin).</summary>
     public static readonly List<ApplicationCommand> Commands = new();
@@ -46,10 +49,31 @@ public class Headless : DispatchProxy
         handler(id, args);
     }
 
+    /// <summary>Raises a .NET event of a headless object as the native control would (e.g. the browser's BrowserLoaded).</summary>
+    public static void RaiseEvent(object target, string name, params object[] args)
+    {
+        Delegate handlers;
+        lock (((Headless)target).Events)
+            handlers = ((Headless)target).Events.GetValueOrDefault(name);
+        handlers?.DynamicInvoke(args);
+    }
+
     protected override object Invoke(MethodInfo targetMethod, object[] args)
     {
         switch (targetMethod.Name)
         {
+            case string add when add.StartsWith("add_") && args is [Delegate added]:
+                lock (this.Events)
+                    this.Events[add[4..]] = Delegate.Combine(this.Events.GetValueOrDefault(add[4..]), added);
+                return null;
+            case string remove when remove.StartsWith("remove_") && args is [Delegate removed]:
+                lock (this.Events)
+                    this.Events[remove[7..]] = Delegate.Remove(this.Events.GetValueOrDefault(remove[7..]), removed);
+                return null;
+            case nameof(IHTMLNativeControl.LoadHTML):
+                lock (this.Loads)
+                    this.Loads.Add((string)args[0]);
+                return null;
             case nameof(IHtmlBindable.AddEventHandler):
                 lock (this.Handlers)
                     this.Handlers[((string)args[0], (string)args[1])] = (JavaScriptHandler)args[2];
