@@ -4,6 +4,11 @@ global using MarketDataSessionStanding = 낷.DailyStatistics;
 global using TradingPlatform.BusinessLayer.Utils;
 // The chart reply's bar (src/_/ChartResponse.cs) is the vendor's Candle.
 global using 낷냼 = LorneRix.Models.Candle;
+// Its other series are the part's chart models: the open interests, the settlements and the market mode changes (a
+// market's time-stamped record, which the part names a closing record).
+global using 낷냮 = LorneRix.Models.Interest;
+global using 낷냴 = LorneRix.Models.Settlement;
+global using 낷넄 = LorneRix.Models.ClosingRecord;
 // The vendor's names for the account stream's order, position and trade: the part's own classes in src/_.
 global using ValvatixOrderResponse = 낷.BrokerOrder;
 global using ValvatixPosition = 낷.BrokerPosition;
