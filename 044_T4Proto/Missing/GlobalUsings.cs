@@ -13,7 +13,13 @@ global using 낷넄 = LorneRix.Models.ClosingRecord;
 global using ValvatixOrderResponse = 낷.BrokerOrder;
 global using ValvatixPosition = 낷.BrokerPosition;
 global using ValvatixTrade = 낷.BrokerTrade;
+// The client layer's exchange, resolved market (with its id builders CreateID and 낿), search hit and account summary:
+// the part's REST exchange entry, market definition and summary and its account figures.
+global using ValvatixExchange = LorneRix.Models.ExchangeDescription;
+global using ValvatixSymbol = LorneRix.API.REST.Contracts.MarketDefinition;
+global using ValvatixSearchSymbol = LorneRix.API.REST.Contracts.MarketSummary;
+global using ValvatixAccountSummary = LorneRix.AccountInfo;
 // The hidden names src/_'s classes call: their symbol (with its id builder 낿), their converters, OrderStorage's order.
-global using 낷남 = LorneRix.ValvatixSymbol;
+global using 낷남 = LorneRix.API.REST.Contracts.MarketDefinition;
 global using 낷낤 = LorneRix.ValvatixTypeConverters;
 global using 낷낓 = 낷.BrokerOrder;

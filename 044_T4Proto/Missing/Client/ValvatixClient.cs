@@ -484,8 +484,7 @@ internal class ValvatixClient
 
     public IEnumerable<ValvatixExchange> GetExchanges(CancellationToken token, out string error)
     {
-        var exchanges = Get<ExchangeDescription[]>("markets/exchanges", token, out error);
-        return exchanges?.Select(e => new ValvatixExchange { Id = e.Id, Name = e.Name, Description = e.Description }).ToList() ?? new List<ValvatixExchange>();
+        return Get<ValvatixExchange[]>("markets/exchanges", token, out error) ?? Array.Empty<ValvatixExchange>();
     }
 
     public IEnumerable<ValvatixSearchSymbol> GetSymbols(string exchangeId, string search, CancellationToken token, out string error) =>
