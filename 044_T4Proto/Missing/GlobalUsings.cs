@@ -19,6 +19,8 @@ global using ValvatixExchange = LorneRix.Models.ExchangeDescription;
 global using ValvatixSymbol = LorneRix.API.REST.Contracts.MarketDefinition;
 global using ValvatixSearchSymbol = LorneRix.API.REST.Contracts.MarketSummary;
 global using ValvatixAccountSummary = LorneRix.AccountInfo;
+// An orders page's order (OrdersPage's OrderDto) is the part's REST order record.
+global using OrderDto = LorneRix.Models.OrderStatus;
 // The hidden names src/_'s classes call: their symbol (with its id builder 낿), their converters, OrderStorage's order.
 global using 낷남 = LorneRix.API.REST.Contracts.MarketDefinition;
 global using 낷낤 = LorneRix.ValvatixTypeConverters;

@@ -4,9 +4,4 @@ namespace LorneRix.API.REST.Contracts
     internal class ResponseBase
     {
     }
-
-    /// <summary>One order of an orders page (absent; the page's item type). Nothing reads its members.</summary>
-    internal class OrderDto
-    {
-    }
 }

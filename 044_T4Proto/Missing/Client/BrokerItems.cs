@@ -1,7 +1,7 @@
 // Written for 044 from src/_'s BrokerOrder, BrokerPosition and BrokerTrade, the part's order, position and trade of
 // the account stream: their base and the holder of the placeholder BrokerOrder compares its status with. (Their other
-// hidden names are joined by alias in Missing/GlobalUsings.cs: the symbol 낷남 is the market definition (ValvatixSymbol), the converters 낷낤
-// ValvatixTypeConverters, OrderStorage's order 낷낓 BrokerOrder.)
+// hidden names are joined by alias in Missing/GlobalUsings.cs: the symbol 낷남 is the market definition (ValvatixSymbol),
+// the converters 낷낤 ValvatixTypeConverters, OrderStorage's order 낷낓 BrokerOrder.)
 namespace 낷;
 
 /// <summary>The base of the account stream's items; nothing reads members of it.</summary>
