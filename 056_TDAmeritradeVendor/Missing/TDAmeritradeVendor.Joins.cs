@@ -139,17 +139,7 @@ namespace TDAmeritradeVendor
             Volume = c["volume"]?.Value<double>() ?? 0
         };
 
-        // --- the streamer socket's handlers and the background loops OnConnected starts ---
-
-        private void OnWebSocketError(object sender, SuperSocket.ClientEngine.ErrorEventArgs e)
-        {
-            Core.Instance.Loggers.Log(e.Exception, nameof(OnWebSocketError));
-        }
-
-        private void OnWebSocketClosed(object sender, EventArgs e)
-        {
-            _connectionLost = true;
-        }
+        // --- the background loops OnConnected starts (the streamer socket's error and close handlers are .8's) ---
 
         /// <summary>Nothing is queued: the streamer socket's messages are handled as they arrive (WebSocket4Net_MessageReceived).</summary>
         private Task ProcessIncomingMessages(CancellationToken token) => Task.CompletedTask;

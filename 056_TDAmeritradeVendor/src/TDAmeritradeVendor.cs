@@ -104,8 +104,8 @@ namespace TDAmeritradeVendor
             };
             _webSocket = new WebSocket(uriBuilder.Uri.ToString(), Resources.E, null, null, Resources.E, Resources.E);
             _webSocket.MessageReceived += WebSocket4Net_MessageReceived;
-            _webSocket.Error += OnWebSocketError;
-            _webSocket.Closed += OnWebSocketClosed;
+            _webSocket.Error += OnError;
+            _webSocket.Closed += OnClose;
             _webSocket.Open();
             var timeoutTimer = TimeSpan.FromSeconds(30);
             var sw = new Stopwatch();
@@ -217,8 +217,8 @@ namespace TDAmeritradeVendor
                 // Handlers are removed before Close so the Closed event raised by closing is not
                 // handled as a lost connection.
                 _webSocket.MessageReceived -= WebSocket4Net_MessageReceived;
-                _webSocket.Error -= OnWebSocketError;
-                _webSocket.Closed -= OnWebSocketClosed;
+                _webSocket.Error -= OnError;
+                _webSocket.Closed -= OnClose;
                 _webSocket.Close();
                 _webSocket.Dispose();
                 _webSocket = null;
