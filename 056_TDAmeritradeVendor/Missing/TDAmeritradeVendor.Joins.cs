@@ -1,6 +1,8 @@
 // Written for 056 from its callers. The vendor's partial files come from several generations of the class and name
 // one field or helper under several names; these members join each name to the one that holds it, and add the few
 // helpers that exist in no file (written from what their callers expect).
+// The futures ticker parser SearchSymbols calls is the part's SymbolInfo.
+global using FuturesSymbolParser = TDAmeritradeVendor.SymbolInfo;
 using System.Collections.Concurrent;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -193,17 +195,8 @@ namespace TDAmeritradeVendor
         internal static FutureInformation GetFutureInformation(string ticker) => SymbolInfo.Parse(ticker);
     }
 
-    internal static class FuturesSymbolParser
-    {
-        internal static FutureInformation Parse(string ticker) => SymbolInfo.Parse(ticker);
-    }
-
     internal static class FuturesExtensions
     {
-        /// <summary>Every contract of a futures root over the years the vendor offers.</summary>
-        internal static IEnumerable<string> GetFuturesContracts(this string exchange, string root)
-            => Enumerable.Range(-1, 3).SelectMany(i => Authorization.GenerateMonthCodeFutureTicker(root, exchange, i));
-
         /// <summary>The one contract the text names.</summary>
         internal static string GetFuturesContract(this string exchange, string ticker) => ticker;
 

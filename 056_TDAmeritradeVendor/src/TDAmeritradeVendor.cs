@@ -321,7 +321,7 @@ namespace TDAmeritradeVendor
                 // If the text does not parse as one futures symbol, every matching contract is
                 // searched; otherwise only the single contract for each exchange.
                 if (FuturesSymbolParser.Parse($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}") == null)
-                    filterList.AddRange(allowedExchanges.SelectMany(a => a.GetFuturesContracts($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}")));
+                    filterList.AddRange(allowedExchanges.SelectMany(a => GenerateTicker($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}", a)));
                 else
                     filterList.AddRange(allowedExchanges.Select(a => a.GetFuturesContract($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}")));
             }
