@@ -107,6 +107,9 @@ namespace TDAmeritradeVendor
         }
 
         // --- streamer services and fields (the names the .7 handlers read) ---
+        // .8's OptionQuoteFields, OptionChainFields and QuoteDestination do the same for .8's generation: keyed by its
+        // hidden service names, they give its hidden field keys and book destinations (markers), which neither .7's
+        // handlers (plain keys "BID", "ASK"…) nor .9's dispatch (plain service names) read; so these stay.
         private static string GetLevelsService(string assetType) => assetType == Constants.AssetTypeFuture ? LEVELONE_FUTURES_SERVICE : QUOTE_SERVICE;
         private static string[] GetLevelsFields(string assetType) => ["symbol", "BID", "ASK", "BID_SIZE", "ASK_SIZE"];
         private static string[] GetLastFields(string assetType) => ["OPEN_PRICE", "HIGH_PRICE", "LOW_PRICE", "CLOSE_PRICE"];
