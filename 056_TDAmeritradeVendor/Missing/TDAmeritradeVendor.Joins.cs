@@ -1,6 +1,8 @@
 // Written for 056 from its callers. The vendor's partial files come from several generations of the class and name
 // one field or helper under several names; these members join each name to the one that holds it, and add the few
 // helpers that exist in no file (written from what their callers expect).
+// The futures ticker parser SearchSymbols calls is the part's SymbolInfo.
+global using FuturesSymbolParser = TDAmeritradeVendor.SymbolInfo;
 using System.Collections.Concurrent;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -105,6 +107,9 @@ namespace TDAmeritradeVendor
         }
 
         // --- streamer services and fields (the names the .7 handlers read) ---
+        // .8's OptionQuoteFields, OptionChainFields and QuoteDestination do the same for .8's generation: keyed by its
+        // hidden service names, they give its hidden field keys and book destinations (markers), which neither .7's
+        // handlers (plain keys "BID", "ASK"…) nor .9's dispatch (plain service names) read; so these stay.
         private static string GetLevelsService(string assetType) => assetType == Constants.AssetTypeFuture ? LEVELONE_FUTURES_SERVICE : QUOTE_SERVICE;
         private static string[] GetLevelsFields(string assetType) => ["symbol", "BID", "ASK", "BID_SIZE", "ASK_SIZE"];
         private static string[] GetLastFields(string assetType) => ["OPEN_PRICE", "HIGH_PRICE", "LOW_PRICE", "CLOSE_PRICE"];
@@ -139,17 +144,7 @@ namespace TDAmeritradeVendor
             Volume = c["volume"]?.Value<double>() ?? 0
         };
 
-        // --- the streamer socket's handlers and the background loops OnConnected starts ---
-
-        private void OnWebSocketError(object sender, SuperSocket.ClientEngine.ErrorEventArgs e)
-        {
-            Core.Instance.Loggers.Log(e.Exception, nameof(OnWebSocketError));
-        }
-
-        private void OnWebSocketClosed(object sender, EventArgs e)
-        {
-            _connectionLost = true;
-        }
+        // --- the background loops OnConnected starts (the streamer socket's error and close handlers are .8's) ---
 
         /// <summary>Nothing is queued: the streamer socket's messages are handled as they arrive (WebSocket4Net_MessageReceived).</summary>
         private Task ProcessIncomingMessages(CancellationToken token) => Task.CompletedTask;
@@ -203,17 +198,8 @@ namespace TDAmeritradeVendor
         internal static FutureInformation GetFutureInformation(string ticker) => SymbolInfo.Parse(ticker);
     }
 
-    internal static class FuturesSymbolParser
-    {
-        internal static FutureInformation Parse(string ticker) => SymbolInfo.Parse(ticker);
-    }
-
     internal static class FuturesExtensions
     {
-        /// <summary>Every contract of a futures root over the years the vendor offers.</summary>
-        internal static IEnumerable<string> GetFuturesContracts(this string exchange, string root)
-            => Enumerable.Range(-1, 3).SelectMany(i => Authorization.GenerateMonthCodeFutureTicker(root, exchange, i));
-
         /// <summary>The one contract the text names.</summary>
         internal static string GetFuturesContract(this string exchange, string ticker) => ticker;
 

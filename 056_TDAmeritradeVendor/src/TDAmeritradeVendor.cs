@@ -104,8 +104,8 @@ namespace TDAmeritradeVendor
             };
             _webSocket = new WebSocket(uriBuilder.Uri.ToString(), Resources.E, null, null, Resources.E, Resources.E);
             _webSocket.MessageReceived += WebSocket4Net_MessageReceived;
-            _webSocket.Error += OnWebSocketError;
-            _webSocket.Closed += OnWebSocketClosed;
+            _webSocket.Error += OnError;
+            _webSocket.Closed += OnClose;
             _webSocket.Open();
             var timeoutTimer = TimeSpan.FromSeconds(30);
             var sw = new Stopwatch();
@@ -217,8 +217,8 @@ namespace TDAmeritradeVendor
                 // Handlers are removed before Close so the Closed event raised by closing is not
                 // handled as a lost connection.
                 _webSocket.MessageReceived -= WebSocket4Net_MessageReceived;
-                _webSocket.Error -= OnWebSocketError;
-                _webSocket.Closed -= OnWebSocketClosed;
+                _webSocket.Error -= OnError;
+                _webSocket.Closed -= OnClose;
                 _webSocket.Close();
                 _webSocket.Dispose();
                 _webSocket = null;
@@ -321,7 +321,7 @@ namespace TDAmeritradeVendor
                 // If the text does not parse as one futures symbol, every matching contract is
                 // searched; otherwise only the single contract for each exchange.
                 if (FuturesSymbolParser.Parse($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}") == null)
-                    filterList.AddRange(allowedExchanges.SelectMany(a => a.GetFuturesContracts($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}")));
+                    filterList.AddRange(allowedExchanges.SelectMany(a => GenerateTicker($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}", a)));
                 else
                     filterList.AddRange(allowedExchanges.Select(a => a.GetFuturesContract($"{Resources.SEARCHFOCUS}{requestParameters.FilterName}")));
             }
