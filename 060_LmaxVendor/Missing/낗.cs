@@ -68,8 +68,11 @@ namespace 낗
         public double OpenPrice { get; }
     }
 
-    /// <summary>The trading site's browser account (WebSiteHelper) under the names the vendor calls.</summary>
-    internal sealed class 낗냅 : LmaxVendor.WebSiteHelper, 낗낪
+    /// <summary>
+    /// The trading site's browser account (WebSiteHelper) under the names the vendor calls; its pages (the tests, which
+    /// have no browser window, give the broker's exports here).
+    /// </summary>
+    internal class 낗냅 : LmaxVendor.WebSiteHelper, 낗낪
     {
         void 낗낪.낒() => Initialize();
 
@@ -83,11 +86,14 @@ namespace 낗
 
         internal double 낒(string instrument) => GetMidPrice(instrument);
 
-        internal string 낿(ReportRequestParameters parameters, string address) => GetResponseForRequest(parameters, address);
+        internal virtual string 낿(ReportRequestParameters parameters, string address) => GetResponseForRequest(parameters, address);
     }
 
-    /// <summary>The account site's browser account (LmaxFxAccount) under the names the vendor calls.</summary>
-    internal sealed class 낗낞 : LmaxFxAccount, 낗낪
+    /// <summary>
+    /// The account site's browser account (LmaxFxAccount) under the names the vendor calls; its statement (the tests,
+    /// which have no browser window, give the broker's records here).
+    /// </summary>
+    internal class 낗낞 : LmaxFxAccount, 낗낪
     {
         void 낗낪.낒() => Initialize();
 
@@ -95,7 +101,7 @@ namespace 낗
 
         internal void 넌() => Disconnect();
 
-        internal List<string[]> 낿(ReportRequestParameters parameters, out string error) => GetAccountStatement(parameters, out error);
+        internal virtual List<string[]> 낿(ReportRequestParameters parameters, out string error) => GetAccountStatement(parameters, out error);
     }
 
     /// <summary>A symbol's quote subscription state (OrderBookEventState): level one, all levels, the last book event.</summary>

@@ -2,7 +2,8 @@
 // (public/security/login, logout), the session's event queue read by long poll (secure/events), subscriptions,
 // the instrument search in pages, account state, heartbeats, historic market data (gzip CSV files it writes from the
 // prices it was given, announced on the event queue and read at /history/…) and trading (place, cancel, amend stops,
-// close out). A market order fills at once at the current price; a limit or stop order works until cancelled.
+// close out). A market order fills at once at the current price; a limit or stop order works until cancelled. Each
+// fill is charged its instrument's commission on the balance (LmaxBroker.Exports.cs: the web site's exports).
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.IO.Compression;
@@ -20,7 +21,7 @@ using Com.Lmax.Api.Position;
 
 namespace LmaxServer;
 
-public sealed class LmaxBroker : IDisposable
+public sealed partial class LmaxBroker : IDisposable
 {
     private const int PageSize = 25;
 
@@ -40,11 +41,13 @@ public sealed class LmaxBroker : IDisposable
     private readonly Dictionary<long, decimal> positions = new();
     private readonly Dictionary<long, decimal> openCosts = new(); // quantity times fill price, summed
     private readonly List<Deal> fills = new();
+    private readonly List<(DateTime Time, Order Order)> placed = new();
+    private readonly List<Entry> ledger = new();
     private long nextOrderId = 1000;
     private long nextExecutionId = 1;
 
-    /// <summary>A fill the broker made: the execution, its order and when (UTC).</summary>
-    public sealed record Deal(DateTime Time, Execution Execution, string Account);
+    /// <summary>A fill the broker made: the execution, its order, when (UTC) and the commission charged for it.</summary>
+    public sealed record Deal(DateTime Time, Execution Execution, string Account, decimal Commission = 0m);
 
     private sealed class Session
     {
@@ -382,11 +385,13 @@ public sealed class LmaxBroker : IDisposable
                     StopProfitOffset = (decimal?)body["stopProfitPriceOffset"],
                 };
                 orders[instructionId] = order;
+                placed.Add((DateTime.UtcNow, order));
                 if (order.OrderType == OrderType.MARKET_ORDER)
                 {
                     if (!prices.TryGetValue(instrumentId, out var px))
                     {
                         orders.Remove(instructionId);
+                        placed.RemoveAt(placed.Count - 1);
                         Reject(session, instructionId, instrumentId, "NO_LIQUIDITY");
                         return new JsonObject { ["instructionId"] = instructionId };
                     }
@@ -404,7 +409,9 @@ public sealed class LmaxBroker : IDisposable
         order.FilledQuantity = order.Quantity;
         session.Events.Add(Event("order", order));
         var execution = new Execution { ExecutionId = nextExecutionId++, Price = price, Quantity = order.Quantity, Order = order };
-        fills.Add(new Deal(DateTime.UtcNow, execution, username));
+        var deal = new Deal(DateTime.UtcNow, execution, username, CommissionOf(instruments[order.InstrumentId], order.Quantity, price));
+        fills.Add(deal);
+        Charge(deal);
         session.Events.Add(Event("execution", execution));
         positions[order.InstrumentId] = PositionOfUnlocked(order.InstrumentId) + order.Quantity;
         openCosts[order.InstrumentId] = positions[order.InstrumentId] == 0 ? 0m : openCosts.GetValueOrDefault(order.InstrumentId) + order.Quantity * price;
@@ -472,6 +479,7 @@ public sealed class LmaxBroker : IDisposable
                     TimeInForce = TimeInForce.ImmediateOrCancel,
                 };
                 orders[instructionId] = order;
+                placed.Add((DateTime.UtcNow, order));
                 Fill(session, order, quantity > 0 ? px.Ask : px.Bid);
             }
         }
