@@ -61,6 +61,12 @@ public sealed class ReportTests
         finally
         {
             client.Disconnect();
+            // The client closes its FIX sessions on a pool task, which looks them up by id in QuickFIX's process-wide
+            // registry: closed after the next client of the login took the same ids, it logged that one out (its
+            // trade capture then found no logon: a report with columns and no rows). Wait for them to close while
+            // the gateway still answers the logout.
+            Assert.True(SpinWait.SpinUntil(() => new[] { LmaxFixGateway.TradeCompId, LmaxFixGateway.MarketDataCompId }
+                .All(server => QuickFix.Session.LookupSession(new QuickFix.SessionID("FIX.4.4", LmaxFixture.User, server)) == null), 60_000));
         }
     }
 
