@@ -1,3 +1,4 @@
+using System.Reflection;
 using Com.Lmax.Api.Order;
 using LMAXVendor;
 using TradingPlatform.BusinessLayer;
@@ -52,5 +53,20 @@ public sealed class AccountSiteTests
         Assert.Same(vendor.AccountMessage, vendor.Pushed[0]);
         Assert.True(fixture.Broker.Balance < 10_000m);
         Assert.Equal((double)Math.Round(fixture.Broker.Balance, 2), vendor.AccountMessage.Balance);
+    }
+
+    [Fact]
+    public void Ping_OfTheSignedInSite_IsAnsweredByItsHost()
+    {
+        var site = new 낗.낗냅();
+        // Signed out (no site address yet) the web ping says disconnected, which the vendor's Ping passes over to the heartbeat.
+        Assert.Equal(PingEnum.Disconnected, site.낰().State);
+
+        // Connect keeps the site's address at the window's sign-in (the hidden root address): here the broker's.
+        typeof(LmaxAccount).GetField("address", BindingFlags.NonPublic | BindingFlags.Instance)!.SetValue(site, fixture.Broker.Url);
+        PingResult result = site.낰();
+
+        Assert.Equal(PingEnum.Connected, result.State);
+        Assert.NotNull(result.PingTime);
     }
 }
