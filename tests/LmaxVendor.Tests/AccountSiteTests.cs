@@ -52,7 +52,7 @@ public sealed class AccountSiteTests
         // 10,000 less each fill's commission, e.g. 0.25 per 10,000 of 3 lots x 10,000 x 1.2002 for this one
         Assert.Same(vendor.AccountMessage, vendor.Pushed[0]);
         Assert.True(fixture.Broker.Balance < 10_000m);
-        Assert.Equal((double)Math.Round(fixture.Broker.Balance, 2), vendor.AccountMessage.Balance);
+        Assert.Equal((double)Math.Round(fixture.Broker.Balance, 2, MidpointRounding.AwayFromZero), vendor.AccountMessage.Balance); // as the page shows it (N2)
     }
 
     [Fact]
