@@ -406,7 +406,7 @@ namespace LMAXVendor
                     ((Shared.낗낪)this.instrumentResolver).낒();
                     ConnectionResult result = this.instrumentResolver.낿(internalSetting, token);
 
-                    if (result.State == ConnectionState.Fail)
+                    if (result.State == ConnectionState.Error)
                     {
                         return ConnectionResult.CreateFail(result.Message, null);
                     }
@@ -423,7 +423,7 @@ namespace LMAXVendor
                         ((Shared.낗낪)this.baOrdersWorker).낒();
                         ConnectionResult brResult = this.baOrdersWorker.낿(internalSetting, token);
 
-                        if (brResult.State == ConnectionState.Fail)
+                        if (brResult.State == ConnectionState.Error)
                         {
                             return ConnectionResult.CreateFail(brResult.Message, null);
                         }
