@@ -403,6 +403,84 @@ public class DomControlTests
         Assert.Equal([rowTop + model.Tick_HeightPixel], red);
     }
 
+    /// <summary>A theme whose secondary back colour (the new-order hint's plate) is magenta, every other colour gray.</summary>
+    public class HintTheme : Headless
+    {
+        public static readonly Color Plate = Color.FromArgb(255, 200, 0, 200);
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+            => targetMethod.Name switch
+            {
+                "get_SecondaryBackColor" => Plate,
+                "get_SelectedTheme" => DispatchProxy.Create<ITheme, HintTheme>(),
+                _ when targetMethod.ReturnType == typeof(Color) => Color.Gray,
+                _ => base.Invoke(targetMethod, args),
+            };
+    }
+
+    public class HintApplication : DispatchProxy
+    {
+        public IApplication Inner;
+        private readonly IThemesManager themes = DispatchProxy.Create<IThemesManager, HintTheme>();
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+            => targetMethod.Name == "get_Themes" ? this.themes : targetMethod.Invoke(this.Inner, args);
+    }
+
+    // The DOM's new-order hint is src/_'s OrderHintRenderer on the control: with the mouse over a bid size cell it takes
+    // the order the panel would place there (one lot of the control's order type) on the control's tick and draws it on
+    // a plate of the theme's secondary back colour right below the cursor; switched off in the settings, it draws none.
+    [Fact]
+    public void Dom_control_new_order_hint_shows_beside_the_cursor_over_a_size_cell()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMH" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var headless = Headless.InstallApplication();
+        InstallFonts();
+        var themed = DispatchProxy.Create<IApplication, HintApplication>();
+        ((HintApplication)(object)themed).Inner = headless;
+        typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, themed);
+        try
+        {
+            using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, null);
+            control.Initialize();
+            control.Populate();
+            control.Symbol = symbol;
+            control.ShowNewOrderTradingToolTip = true;
+            control.OnThemeChanged(); // the hint's font and plate come with the theme
+            var model = Field<DOMDataModelBase>(control, "dataModel");
+            lock (model.ObjectSynchronizer)
+                model.RecalculateItems();
+            var bids = Field<ScalperColumnRendererBase>(control, "bidSizeRenderer");
+
+            // pixels of the plate's colour on the hint's place below the cursor
+            int PlatePixels(Point cursor)
+            {
+                var move = new ScalperMouseNativeEventArgs(new NativeMouseEventArgs(NativeMouseButtons.None, 0, cursor.X, cursor.Y, 0));
+                typeof(ScalperControlBase).GetMethod("OnMouseMove", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [move]);
+                control.OnTimerTick();
+                using var bitmap = new Bitmap(600, 400);
+                using (var gr = Graphics.FromImage(bitmap))
+                    typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+                return Enumerable.Range(cursor.X + 10, 12).Sum(x => Enumerable.Range(cursor.Y + 18, 15).Count(y => bitmap.GetPixel(x, y).ToArgb() == HintTheme.Plate.ToArgb()));
+            }
+
+            // over the bid size cell of the row at 100 (the ladder's rows below it are not of the plate's colour)
+            var cursor = new Point(bids.Rectangle.X + 3, model.PriceToPixel(bids.Rectangle.Top, 100) + 3);
+            var shown = PlatePixels(cursor);
+            Assert.Equal((100d, true), (control.MouseOnPrice, shown > 100));
+            control.ShowNewOrderTradingToolTip = false;
+            Assert.Equal(0, PlatePixels(cursor));
+        }
+        finally
+        {
+            typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, headless);
+        }
+    }
+
     // A working limit order stands in the DOM's buy column at its price, labelled with the limit-order label set in the
     // DOM's settings (the order labels are CustomScalper's SmartViewStrings, which pick the label by the order's type id).
     [Fact]

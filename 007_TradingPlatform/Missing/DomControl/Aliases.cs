@@ -41,3 +41,6 @@ global using VolumeAnalysisRenderer = 냤.냤냛;
 // table is src/_'s SimpleVolsProfileColumn (cols20b).
 global using ReloadType = 너.너낓;
 global using ScalperVolumeAnalysisRenderer = 냤.SimpleVolsProfileColumn;
+// The DOM's new-order hint (order type and quantity beside the cursor over a trading column) is src/_'s OrderHintRenderer
+// on the control as its cursor, price and order-type provider (audit007).
+global using ScalperTradingRenderer = 냣.OrderHintRenderer;

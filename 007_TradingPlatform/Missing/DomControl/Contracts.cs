@@ -116,7 +116,7 @@ namespace 너
 
     /// <summary>What a ladder's columns read from the control: the order type a click places and the spread state
     /// (the hidden name the src/_ columns and OrderHintRenderer take; IShowSpread is its alias, DomControl/Aliases.cs).</summary>
-    public interface 너낡
+    public interface 너낡 : 너났
     {
         /// <summary>The order type a click on a size cell places (limit, or stop with Shift / the stop setting).</summary>
         OrderType OrderType { get; }
@@ -126,11 +126,22 @@ namespace 너
 
         bool CollapseSpread { get; }
 
-        /// <summary>The price of the row under the mouse in a trading column (NaN: none).</summary>
-        double MouseOnPrice { get; }
-
         /// <summary>The frame pen of the new order there (buy/sell colour).</summary>
         Pen NewOrderRectanglePen { get; }
+    }
+
+    /// <summary>The price under the mouse in a trading column (NaN: none): what src/_'s new-order hint OrderHintRenderer
+    /// reads its price from (the control; audit007).</summary>
+    public interface 너났
+    {
+        double MouseOnPrice { get; }
+    }
+
+    /// <summary>The cursor's place in the control, where OrderHintRenderer draws its hint (ScalperControlBase's
+    /// CurCursorLocation; audit007).</summary>
+    public interface 너넑
+    {
+        Point CurCursorLocation { get; }
     }
 
     /// <summary>A column that feeds on one of the model's caches (book changes, recent trades): the cache runs while one is active

@@ -141,30 +141,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
                 new Rectangle(Rectangle.X, Rectangle.Y, Rectangle.Width, model.Tick_HeightPixel));
         }
     }
-
-    /// <summary>The new-order hint: the side, order type and price a click on the row under the mouse places.</summary>
-    public class ScalperTradingRenderer : ScalperRendererBase
-    {
-        private readonly IShowSpread control;
-        private readonly IShowInSpread tradeObjects;
-        private readonly IGetOrderParameters getOrderParameters;
-
-        public ScalperTradingRenderer(IShowSpread control, IShowInSpread tradeObjects, IGetOrderParameters getOrderParameters, IAutoSizeColumnsControl columns)
-        {
-            this.control = control;
-            this.tradeObjects = tradeObjects;
-            this.getOrderParameters = getOrderParameters;
-        }
-
-        public override void Draw(Graphics gr)
-        {
-            if (!Visible || double.IsNaN(control.MouseOnPrice))
-                return;
-            var pen = control.NewOrderRectanglePen;
-            var text = $"{control.OrderType?.Name} {control.MouseOnPrice.ToString(System.Globalization.CultureInfo.InvariantCulture)}";
-            DomPaint.Center(gr, text, new Font(FontFamily.GenericSansSerif, 8), pen?.Color ?? Color.White, new Rectangle(Rectangle.X, Rectangle.Bottom - 16, Rectangle.Width, 16));
-        }
-    }
 }
 
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.VolumeMapRenderers

@@ -26,6 +26,7 @@ public sealed class DOMControl :
     IShowInSpread,
     너.너낵,
     IShowSpread,
+    너.너넑,
     IAutoSizeColumnsControl,
     ICollapsedSpreadControl,
     IAutoCenteringControl,
