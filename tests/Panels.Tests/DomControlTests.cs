@@ -686,6 +686,47 @@ public class DomControlTests
         Assert.Equal((true, 0), (Green(100.5) > 0, Green(100)));
     }
 
+    // The DOM's recent bid trade-size column is src/ScalperPriceLadder's BidCumulativeColumnBase: the volume sold (traded
+    // at the bid) at each price since a reset, from the DOM model's recent cumulative levels, with the side's total, drawn
+    // as bars to scale with their texts.
+    [Fact]
+    public void Dom_control_recent_bid_trade_size_column_sums_the_volume_sold_at_each_price()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMR" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowRecentBidTradeSize = true;
+        control.OnThemeChanged(); // the column's brushes come with the theme
+        var column = Field<ScalperColumnRendererBase>(control, "recentBidTradeSizeRenderer");
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        double Sold(double price) => (double)column.GetType().GetMethod("GetData")!.Invoke(column, [price])!;
+        vendor.SendTrade(id, 99.5, 2, AggressorFlag.Sell);
+        vendor.SendTrade(id, 99.5, 3, AggressorFlag.Sell);
+        vendor.SendTrade(id, 99, 4, AggressorFlag.Sell);
+        vendor.SendTrade(id, 100, 6, AggressorFlag.Buy);
+        Assert.True(SpinWait.SpinUntil(() => column.TotalValue == 9, 60000));
+        Assert.Equal((5d, 4d, 0d), (Sold(99.5), Sold(99), Sold(100)));
+
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        using (var bitmap = new Bitmap(600, 400))
+        using (var gr = Graphics.FromImage(bitmap))
+        {
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+            column.Draw(gr); // the levels' bars and texts
+        }
+        Assert.True(column.Rectangle.Width > 0);
+
+    }
+
     // The DOM's comment column is src/_'s price notes column (냤낝): a click on a row asks the host to open the note
     // editor over it (an open-plugin command carrying the note and a callback); the text entered there becomes the row's
     // note, which the row's menu then offers to edit or remove (besides clearing all notes).

@@ -44,3 +44,10 @@ global using ScalperVolumeAnalysisRenderer = 냤.SimpleVolsProfileColumn;
 // The DOM's new-order hint (order type and quantity beside the cursor over a trading column) is src/_'s OrderHintRenderer
 // on the control as its cursor, price and order-type provider (audit007).
 global using ScalperTradingRenderer = 냣.OrderHintRenderer;
+// The DOM's recent bid and ask trade-size columns are src/ScalperPriceLadder's BidCumulativeColumnBase/AskCumulativeColumnBase
+// on CumulativeColumnBase and LevelColumnBase, the recent-levels cache's clients (audit007; their absent base in
+// RecentCumulativeColumns.cs).
+global using RecentCumulativeSizeRenderer = ScalperPriceLadder.Columns.LevelColumnBase;
+global using RecentTradeSizeRenderer = ScalperPriceLadder.Columns.CumulativeColumnBase;
+global using RecentBidTradeSizeRenderer = ScalperPriceLadder.Columns.BidCumulativeColumnBase;
+global using RecentAskTradeSizeRenderer = ScalperPriceLadder.Columns.AskCumulativeColumnBase;

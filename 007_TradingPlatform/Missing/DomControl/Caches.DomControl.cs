@@ -11,6 +11,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
     {
         /// <summary>The volumes traded at a price (the last-trade columns' name).</summary>
         public bool TryGetValue(double price, out 너.너냿 level) => this.낿(price, out level);
+
+        /// <summary>The same, under the ScalperPriceLadder columns' name (audit007).</summary>
+        public bool TryGetEntry(double price, out 너.너냿 level) => this.낿(price, out level);
     }
 
     /// <summary>The book-changes columns' provider (난냊): a price's level and all levels.</summary>

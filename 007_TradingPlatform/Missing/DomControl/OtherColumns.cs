@@ -1,6 +1,7 @@
 // DOM control (h/domcontrol): the DOM ladder's other columns, written from DOMControl's calls (absent from the
-// repository): price, other accounts' order comments, recent trade sizes (from the model's recent-trades cache), cumulative book changes
-// (from its liquidity-changes cache) and the volume-analysis columns' refresh modes (the columns are src/_'s since cols20b).
+// repository): price, other accounts' order comments, cumulative book changes
+// (from its liquidity-changes cache) and the volume-analysis columns' refresh modes (the columns are src/_'s since cols20b;
+// the recent bid/ask trade sizes are src/ScalperPriceLadder's since audit007).
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -120,74 +121,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
                 .GroupBy(o => symbol.RoundPriceToTickSize(double.IsNaN(o.Price) ? o.TriggerPrice : o.Price, DataModel?.CustomTickSize ?? double.NaN))
                 .ToDictionary(g => g.Key, g => string.Join("; ", g.Select(o => o.Comment)));
         }
-    }
-
-    /// <summary>Traded volume per price from the model's recent-trades cache (since the last reset).</summary>
-    public abstract class RecentCumulativeSizeRenderer : ScalperColumnRenderer, IScalperCacheClientRenderer
-    {
-        private Action<RecentCumulativeLevelType> providerReset;
-        private Action<RecentCumulativeLevelType> dataProvider;
-
-        protected abstract RecentCumulativeLevelType LevelType { get; }
-
-        public bool IsActiveCacheClient => Visible;
-
-        protected RecentCumulativeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
-        {
-            ContentAligment = NativeAlignment.Right;
-        }
-
-        public void SubscribeProviderReset(Action<RecentCumulativeLevelType> handler) => providerReset += handler;
-
-        public void DetachProviderReset(Action<RecentCumulativeLevelType> handler) => providerReset -= handler;
-
-        public void SubscribeDataProvider(Action<RecentCumulativeLevelType> handler) => dataProvider += handler;
-
-        public void DetachDataProvider(Action<RecentCumulativeLevelType> handler) => dataProvider -= handler;
-
-        protected abstract double Select((double Buy, double Sell) level);
-
-        public override string GetCellText(ScalperDataItemBase item)
-        {
-            if (item == null || DomModel?.RecentCumulativeLevelsCache == null || !DomModel.RecentCumulativeLevelsCache.TryGetLevel(item.Price, out var level))
-                return null;
-            var value = Select(level);
-            return value > 0 ? FormatQuantity(value) : null;
-        }
-
-        /// <summary>The context menu's reset: counting starts over for this column's side.</summary>
-        public override IEnumerable<NativeMenuItem> GetMenuItems(NativeMouseEventArgs e)
-            => Rectangle.Contains(e.Location) ? new[] { new NativeMenuItem { Text = loc._(nameof(SubscribeProviderReset)), Action = _ => providerReset?.Invoke(LevelType) } } : null;
-    }
-
-    public abstract class RecentTradeSizeRenderer : RecentCumulativeSizeRenderer
-    {
-        protected readonly bool ResetOnNewSession;
-
-        protected RecentTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, bool resetOnNewSession, IRenderingNativeControl nativeControl) : base(settings, model, nativeControl)
-        {
-            ResetOnNewSession = resetOnNewSession;
-        }
-    }
-
-    /// <summary>Volume sold (traded at the bid) per price.</summary>
-    public class RecentBidTradeSizeRenderer : RecentTradeSizeRenderer
-    {
-        public RecentBidTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, bool resetOnNewSession, IRenderingNativeControl nativeControl) : base(settings, model, resetOnNewSession, nativeControl) { }
-
-        protected override RecentCumulativeLevelType LevelType => RecentCumulativeLevelType.Bid;
-
-        protected override double Select((double Buy, double Sell) level) => level.Sell;
-    }
-
-    /// <summary>Volume bought (traded at the ask) per price.</summary>
-    public class RecentAskTradeSizeRenderer : RecentTradeSizeRenderer
-    {
-        public RecentAskTradeSizeRenderer(ScalperGeneralSettings settings, Level2ModelBase model, bool resetOnNewSession, IRenderingNativeControl nativeControl) : base(settings, model, resetOnNewSession, nativeControl) { }
-
-        protected override RecentCumulativeLevelType LevelType => RecentCumulativeLevelType.Ask;
-
-        protected override double Select((double Buy, double Sell) level) => level.Buy;
     }
 
     /// <summary>The cumulative book changes: the sum of a price's size changes since the values were last reset (the

@@ -182,7 +182,9 @@ namespace 너
         All,
         Highlight,
         낒냶냿,
-        Bracket = 낒냶냿
+        Bracket = 낒냶냿,
+        /// <summary>No brushes configured (the ScalperPriceLadder columns' DOMItemBrushesType, audit007).</summary>
+        None
     }
 
     /// <summary>How a histogram bar is coloured: its alpha by the value's share of the range, or solid.</summary>
