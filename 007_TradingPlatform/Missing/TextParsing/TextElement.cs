@@ -1,15 +1,4 @@
-namespace TradingPlatform.PresentationLayer.Plugins.TextParsing
-{
-    /// <summary>
-    /// A fragment of a parsed text (absent from the repository; written from StaticTextElement, its one subclass): its
-    /// text and whether it may be scrolled or written.
-    /// </summary>
-    internal abstract class TextElement
-    {
-        public string Value { get; protected set; }
-
-        public bool IsScrollable { get; protected set; }
-
-        public bool IsWrittible { get; protected set; }
-    }
-}
+// The text parser's fragment base TextElement, which StaticTextElement derives from, is src/_'s value item 난.ValueItem
+// (its text, and whether it may be scrolled or written; also the base of src/_'s FormattedValueItem): the written class
+// of the same members is gone (audit007).
+global using TextElement = 난.ValueItem;
