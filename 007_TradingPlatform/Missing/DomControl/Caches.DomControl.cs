@@ -10,10 +10,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
     internal partial class RecentCumulativeLevelsCache
     {
         /// <summary>The volumes traded at a price (the last-trade columns' name).</summary>
-        public bool TryGetValue(double price, out 너.너냿 level) => this.낿(price, out level);
+        public bool TryGetValue(double price, out TradingPlatform.PresentationLayer.Renderers.Scalper.Calculations.PreparedValues level) => this.낿(price, out level);
 
         /// <summary>The same, under the ScalperPriceLadder columns' name (audit007).</summary>
-        public bool TryGetEntry(double price, out 너.너냿 level) => this.낿(price, out level);
+        public bool TryGetEntry(double price, out TradingPlatform.PresentationLayer.Renderers.Scalper.Calculations.PreparedValues level) => this.낿(price, out level);
     }
 
     /// <summary>The book-changes columns' provider (난냊): a price's level and all levels.</summary>

@@ -73,7 +73,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         public bool TryGetLevel(double price, out (double Buy, double Sell) level)
         {
             level = default;
-            if (!this.낿(price, out 너.너냿 item))
+            if (!this.낿(price, out TradingPlatform.PresentationLayer.Renderers.Scalper.Calculations.PreparedValues item))
                 return false;
             level = (item.Ask.Cumulative, item.Bid.Cumulative);
             return true;

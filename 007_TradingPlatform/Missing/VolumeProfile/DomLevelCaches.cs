@@ -3,8 +3,8 @@
 // by side since a reset, with its time resetter 난낧) and LiquidityChangesCalculator (size added to/taken from each book
 // level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name 난냛 overrides); 너낟 = how values are
 // reset (never, after a time, after a number of trades, at a new trading day); 너냆 = a resetter (handlers told when it
-// triggers, restart, trades fed to it), 난냲 = the trades-count resetter, 난넂 = the new-day resetter; 너냿/난냢 = a recent
-// cumulative level and its side; 너냩/너냗 = a liquidity level and its side; 너냼.낒 = ticks in a price distance.
+// triggers, restart, trades fed to it), 난냲 = the trades-count resetter, 난넂 = the new-day resetter (a recent cumulative
+// level and its side are the built PreparedValues/RecentFilledData since audit007, 난냛's calls renamed); 너냩/너냗 = a liquidity level and its side; 너냼.낒 = ticks in a price distance.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -52,18 +52,6 @@ namespace 너
         protected abstract void 낿(bool canCalculate);
     }
 
-    /// <summary>A recent cumulative level: the volumes traded at a price on the ask and bid sides and in all.</summary>
-    internal class 너냿
-    {
-        public 난.난냢 Ask { get; } = new 난.난냢();
-
-        public 난.난냢 Bid { get; } = new 난.난냢();
-
-        public 난.난냢 Last { get; } = new 난.난냢();
-
-        public RecentCumulativeLevelType ChangedLevels { get; set; }
-    }
-
     /// <summary>A liquidity level: the changes of the ask and bid sizes at a price.</summary>
     internal class 너냩
     {
@@ -96,27 +84,6 @@ namespace 너
 
 namespace 난
 {
-    /// <summary>A side of a recent cumulative level: the volume traded since its last reset.</summary>
-    internal class 난냢
-    {
-        public double Cumulative { get; set; }
-
-        public long LastUpdatedTime { get; set; }
-
-        public void 낿(Last last)
-        {
-            if (!double.IsNaN(last.Size))
-                this.Cumulative += last.Size;
-        }
-
-        /// <summary>Resets the volume at a time.</summary>
-        public void 낿(long ticks)
-        {
-            this.Cumulative = 0;
-            this.LastUpdatedTime = ticks;
-        }
-    }
-
     /// <summary>Triggers after a number of trades.</summary>
     internal class 난냲 : 너.너냆, IDisposable, ICustomizable
     {

@@ -3,6 +3,7 @@ using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils;
 using TradingPlatform.PresentationLayer.Renderers.LadderView;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
+using TradingPlatform.PresentationLayer.Renderers.Scalper.Calculations;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -14,7 +15,7 @@ namespace 난
         private double lastBid;
         private double lastAsk;
         private readonly DOMDataModelBase dataModel;
-        private readonly IDictionary<double, 너.너냿> levels;
+        private readonly IDictionary<double, PreparedValues> levels;
         private Symbol currentSymbol;
         private DeltaCalculationTypeWithDefault deltaCalculation;
         private double resetLastCumulatedTradeSizeDelay;
@@ -128,7 +129,7 @@ namespace 난
             ResetLastCumulatedTradeSizeDelay = 2.5;
             // Enumerating a ConcurrentDictionary does not throw while entries are added, which 낿
             // and 낒 rely on while trades keep arriving.
-            levels = new System.Collections.Concurrent.ConcurrentDictionary<double, 너.너냿>();
+            levels = new System.Collections.Concurrent.ConcurrentDictionary<double, PreparedValues>();
             timeResetter = new 난낧();
             secondaryResetter = new 난냲();
             symbolResetter = new 난넂();
@@ -143,7 +144,7 @@ namespace 난
         /// Returns false for prices never traded or passed; callers must round prices the same way
         /// the keys were rounded.
         /// </summary>
-        internal bool 낿(double price, out 너.너냿 level)
+        internal bool 낿(double price, out PreparedValues level)
         {
             return levels.TryGetValue(price, out level);
         }
@@ -162,17 +163,17 @@ namespace 난
             {
                 if (resetAsk)
                 {
-                    level.Ask.낿(0L);
+                    level.Ask.Reset(0L);
                 }
 
                 if (resetBid)
                 {
-                    level.Bid.낿(0L);
+                    level.Bid.Reset(0L);
                 }
 
                 if (resetLast)
                 {
-                    level.Last.낿(0L);
+                    level.Last.Reset(0L);
                 }
             }
         }
@@ -345,7 +346,7 @@ namespace 난
             var price = dataModel.UseCustomTickSize ? CurrentSymbol.RoundPriceToTickSize(last.Price, dataModel.CustomTickSize) : CurrentSymbol.RoundPriceToTickSize(last.Price);
             if (!levels.TryGetValue(price, out var level))
             {
-                levels[price] = level = new 너.너냿();
+                levels[price] = level = new PreparedValues();
             }
 
             // Plain assignment drops the flags from the previous trade at this level before this
@@ -366,7 +367,7 @@ namespace 난
                     break;
             }
 
-            난냢 sideLevel = null;
+            RecentFilledData sideLevel = null;
             if (isBidSide)
             {
                 sideLevel = level.Bid;
@@ -378,14 +379,14 @@ namespace 난
                 level.ChangedLevels |= RecentCumulativeLevelType.Ask;
             }
 
-            sideLevel?.낿(last);
+            sideLevel?.OnTrade(last);
 
             if (dataModel.CurrentPriceDirection != TradePriceDirection.NoChanged)
             {
-                level.Last.낿(last.Time.Ticks);
+                level.Last.Reset(last.Time.Ticks);
             }
 
-            level.Last.낿(last);
+            level.Last.OnTrade(last);
             level.Last.LastUpdatedTime = last.Time.Ticks;
         }
 
@@ -494,7 +495,7 @@ namespace 난
                     var isNew = false;
                     if (!levels.TryGetValue(price, out var level))
                     {
-                        levels[price] = level = new 너.너냿();
+                        levels[price] = level = new PreparedValues();
                         isNew = true;
                     }
 
@@ -504,7 +505,7 @@ namespace 난
                     // LastUpdatedTime. New levels are only stamped.
                     if (!isNew && time.Ticks - sideLevel.LastUpdatedTime >= resetLastCumulatedTradeSizeDelayTicks)
                     {
-                        sideLevel.낿(time.Ticks);
+                        sideLevel.Reset(time.Ticks);
                     }
                     else if (isNew)
                     {
