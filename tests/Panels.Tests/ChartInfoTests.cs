@@ -157,7 +157,10 @@ public class ChartInfoTests
         var viewType = Plugins.GetType("BlockTrades.BlockTradeMarkerView", true)!;
         var markersType = typeof(Dictionary<,>).MakeGenericType(typeof(int), typeof(List<>).MakeGenericType(viewType));
         var buys = (System.Collections.IDictionary)Activator.CreateInstance(markersType)!;
-        object Marker(Trade trade) => New("BlockTrades.BlockTradeMarkerView", trade, buys, Activator.CreateInstance(markersType)!, chart.EvnorixChartTradingToolsRenderer, New("냣.냣낰"));
+        // the markers' look: the overlay's trades style (ChartTradingToolsDrawableItem, the view's 냣낰)
+        var style = Field<object>(chart.EvnorixChartTradingToolsRenderer, "userTradeTradingToolStyle");
+        Call(style, "OnThemeChanged");
+        object Marker(Trade trade) => New("BlockTrades.BlockTradeMarkerView", trade, buys, Activator.CreateInstance(markersType)!, chart.EvnorixChartTradingToolsRenderer, style);
         var marker = Marker(NewTrade("T1", time));
         var early = Marker(NewTrade("T0", time - TimeSpan.FromDays(30).Ticks));
         chart.EvnorixChartTradingToolsRenderer.ShowTrades = true;

@@ -27,7 +27,7 @@ namespace BlockTrades
         private Dictionary<int, List<BlockTradeMarkerView>> buyMarkers;
         private Dictionary<int, List<BlockTradeMarkerView>> sellMarkers;
         private System.Drawing.Brush shadowBrush;
-        private readonly 냣.냣낰 markerSettings;
+        private readonly TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.ChartTradingToolsDrawableItem markerSettings;
         private bool isInRange;
         private bool collapsed = true;
         /// <summary>
@@ -102,7 +102,7 @@ namespace BlockTrades
             base.Dispose();
         }
 
-        public BlockTradeMarkerView(TradingPlatform.BusinessLayer.Trade trade, Dictionary<int, List<BlockTradeMarkerView>> buyMarkers, Dictionary<int, List<BlockTradeMarkerView>> sellMarkers, ChartTradingToolsRenderer renderer, 냣.냣낰 markerSettings)
+        public BlockTradeMarkerView(TradingPlatform.BusinessLayer.Trade trade, Dictionary<int, List<BlockTradeMarkerView>> buyMarkers, Dictionary<int, List<BlockTradeMarkerView>> sellMarkers, ChartTradingToolsRenderer renderer, TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.ChartTradingToolsDrawableItem markerSettings)
         {
             this.trade = trade;
             this.markerSettings = markerSettings;
