@@ -403,6 +403,84 @@ public class DomControlTests
         Assert.Equal([rowTop + model.Tick_HeightPixel], red);
     }
 
+    /// <summary>A theme whose secondary back colour (the new-order hint's plate) is magenta, every other colour gray.</summary>
+    public class HintTheme : Headless
+    {
+        public static readonly Color Plate = Color.FromArgb(255, 200, 0, 200);
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+            => targetMethod.Name switch
+            {
+                "get_SecondaryBackColor" => Plate,
+                "get_SelectedTheme" => DispatchProxy.Create<ITheme, HintTheme>(),
+                _ when targetMethod.ReturnType == typeof(Color) => Color.Gray,
+                _ => base.Invoke(targetMethod, args),
+            };
+    }
+
+    public class HintApplication : DispatchProxy
+    {
+        public IApplication Inner;
+        private readonly IThemesManager themes = DispatchProxy.Create<IThemesManager, HintTheme>();
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+            => targetMethod.Name == "get_Themes" ? this.themes : targetMethod.Invoke(this.Inner, args);
+    }
+
+    // The DOM's new-order hint is src/_'s OrderHintRenderer on the control: with the mouse over a bid size cell it takes
+    // the order the panel would place there (one lot of the control's order type) on the control's tick and draws it on
+    // a plate of the theme's secondary back colour right below the cursor; switched off in the settings, it draws none.
+    [Fact]
+    public void Dom_control_new_order_hint_shows_beside_the_cursor_over_a_size_cell()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMH" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var headless = Headless.InstallApplication();
+        InstallFonts();
+        var themed = DispatchProxy.Create<IApplication, HintApplication>();
+        ((HintApplication)(object)themed).Inner = headless;
+        typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, themed);
+        try
+        {
+            using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, null);
+            control.Initialize();
+            control.Populate();
+            control.Symbol = symbol;
+            control.ShowNewOrderTradingToolTip = true;
+            control.OnThemeChanged(); // the hint's font and plate come with the theme
+            var model = Field<DOMDataModelBase>(control, "dataModel");
+            lock (model.ObjectSynchronizer)
+                model.RecalculateItems();
+            var bids = Field<ScalperColumnRendererBase>(control, "bidSizeRenderer");
+
+            // pixels of the plate's colour on the hint's place below the cursor
+            int PlatePixels(Point cursor)
+            {
+                var move = new ScalperMouseNativeEventArgs(new NativeMouseEventArgs(NativeMouseButtons.None, 0, cursor.X, cursor.Y, 0));
+                typeof(ScalperControlBase).GetMethod("OnMouseMove", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [move]);
+                control.OnTimerTick();
+                using var bitmap = new Bitmap(600, 400);
+                using (var gr = Graphics.FromImage(bitmap))
+                    typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+                return Enumerable.Range(cursor.X + 10, 12).Sum(x => Enumerable.Range(cursor.Y + 18, 15).Count(y => bitmap.GetPixel(x, y).ToArgb() == HintTheme.Plate.ToArgb()));
+            }
+
+            // over the bid size cell of the row at 100 (the ladder's rows below it are not of the plate's colour)
+            var cursor = new Point(bids.Rectangle.X + 3, model.PriceToPixel(bids.Rectangle.Top, 100) + 3);
+            var shown = PlatePixels(cursor);
+            Assert.Equal((100d, true), (control.MouseOnPrice, shown > 100));
+            control.ShowNewOrderTradingToolTip = false;
+            Assert.Equal(0, PlatePixels(cursor));
+        }
+        finally
+        {
+            typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, headless);
+        }
+    }
+
     // A working limit order stands in the DOM's buy column at its price, labelled with the limit-order label set in the
     // DOM's settings (the order labels are CustomScalper's SmartViewStrings, which pick the label by the order's type id).
     [Fact]
@@ -606,6 +684,47 @@ public class DomControlTests
         }
         Assert.True(column.Rectangle.Width > 0);
         Assert.Equal((true, 0), (Green(100.5) > 0, Green(100)));
+    }
+
+    // The DOM's recent bid trade-size column is src/ScalperPriceLadder's BidCumulativeColumnBase: the volume sold (traded
+    // at the bid) at each price since a reset, from the DOM model's recent cumulative levels, with the side's total, drawn
+    // as bars to scale with their texts.
+    [Fact]
+    public void Dom_control_recent_bid_trade_size_column_sums_the_volume_sold_at_each_price()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMR" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.ShowRecentBidTradeSize = true;
+        control.OnThemeChanged(); // the column's brushes come with the theme
+        var column = Field<ScalperColumnRendererBase>(control, "recentBidTradeSizeRenderer");
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        double Sold(double price) => (double)column.GetType().GetMethod("GetData")!.Invoke(column, [price])!;
+        vendor.SendTrade(id, 99.5, 2, AggressorFlag.Sell);
+        vendor.SendTrade(id, 99.5, 3, AggressorFlag.Sell);
+        vendor.SendTrade(id, 99, 4, AggressorFlag.Sell);
+        vendor.SendTrade(id, 100, 6, AggressorFlag.Buy);
+        Assert.True(SpinWait.SpinUntil(() => column.TotalValue == 9, 60000));
+        Assert.Equal((5d, 4d, 0d), (Sold(99.5), Sold(99), Sold(100)));
+
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+        using (var bitmap = new Bitmap(600, 400))
+        using (var gr = Graphics.FromImage(bitmap))
+        {
+            typeof(DOMControl).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(control, [gr]);
+            column.Draw(gr); // the levels' bars and texts
+        }
+        Assert.True(column.Rectangle.Width > 0);
+
     }
 
     // The DOM's comment column is src/_'s price notes column (냤낝): a click on a row asks the host to open the note
