@@ -688,9 +688,10 @@ public class DomControlTests
 
     // The DOM's recent bid trade-size column is src/ScalperPriceLadder's BidCumulativeColumnBase: the volume sold (traded
     // at the bid) at each price since a reset, from the DOM model's recent cumulative levels, with the side's total, drawn
-    // as bars to scale with their texts.
+    // as bars to scale with their texts; the control's reset of that side (the handler the column's menu hands on) starts
+    // the count over.
     [Fact]
-    public void Dom_control_recent_bid_trade_size_column_sums_the_volume_sold_at_each_price()
+    public void Dom_control_recent_bid_trade_size_column_sums_the_volume_sold_at_each_price_until_its_reset()
     {
         var vendor = (DomControlTestVendor)connection.Value.Vendor;
         string id = "DOMR" + Guid.NewGuid().ToString("N")[..6];
@@ -724,7 +725,8 @@ public class DomControlTests
             column.Draw(gr); // the levels' bars and texts
         }
         Assert.True(column.Rectangle.Width > 0);
-
+        control.ResetRecentCumulativeSizeColumns(RecentCumulativeLevelType.Bid);
+        Assert.Equal(0d, column.TotalValue);
     }
 
     // The DOM's comment column is src/_'s price notes column (냤낝): a click on a row asks the host to open the note
