@@ -250,12 +250,12 @@ namespace WooXVendor
                     foreach (var trade in trades.OrderBy(t => t.Time))
                     {
                         // Trades of one time keep their order: each gets a tick past the one before.
-                        long ticks = Math.Max(trade.Time.Ticks, lastTicks + 1);
+                        long ticks = Math.Max((trade.Time ?? default).Ticks, lastTicks + 1);
                         result.Add(new HistoryItemLast
                         {
                             TicksLeft = ticks,
                             Price = trade.Price ?? double.NaN,
-                            Volume = trade.Quantity ?? 0,
+                            Volume = trade.Qty ?? 0,
                             AggressorFlag = ToAggressorFlag(trade.Side)
                         });
                         lastTicks = ticks;

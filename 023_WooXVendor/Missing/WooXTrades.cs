@@ -1,6 +1,9 @@
 // A trade of the public trade stream (WooXConnector.TradeReceived) is the part's WooXMarketTrade; the stream adapter
 // fills its time from the message's.
 global using WooXTradeUpdate = WooXVendor.Models.Private.WooXMarketTrade;
+// A market trade of the trades history (WooXConnector.GetHistoryTrades/GetRecentTrades) is the part's WooXUserTrade
+// (symbol, side, executed price, quantity and timestamp, the market trades' keys).
+global using WooXHistoryTrade = WooXVendor.Models.Private.WooXUserTrade;
 using System;
 using System.Runtime.Serialization;
 using Newtonsoft.Json;
@@ -19,30 +22,9 @@ namespace WooXVendor
     }
 
     /// <summary>A row with a time; WooXConnector.LoadPagesInRange keeps the rows inside the asked range by it.</summary>
-    internal abstract class WooXTimedItem
+    internal interface WooXTimedItem
     {
-        public abstract DateTime Time { get; }
-    }
-
-    /// <summary>A market trade of the trades history and recent trades (WooXConnector.GetHistoryTrades/GetRecentTrades).</summary>
-    internal class WooXHistoryTrade : WooXTimedItem
-    {
-        [JsonProperty("symbol")]
-        public string Symbol { get; set; }
-
-        [JsonProperty("side")]
-        public WooXSide? Side { get; set; }
-
-        [JsonProperty("executed_price")]
-        public double? Price { get; set; }
-
-        [JsonProperty("executed_quantity")]
-        public double? Quantity { get; set; }
-
-        [JsonProperty("executed_timestamp")]
-        public long? Timestamp { get; set; }
-
-        public override DateTime Time => TimeConverter.FromTimestamp(Timestamp);
+        DateTime? Time { get; }
     }
 }
 
@@ -53,5 +35,13 @@ namespace WooXVendor.Models.Private
     {
         [JsonProperty("symbol")]
         public string Symbol { get; set; }
+    }
+
+    /// <summary>A trade row (WooXUserTrade): price, quantity, side and time.</summary>
+    internal interface IWooXTrade : WooXTimedItem
+    {
+        double? Price { get; }
+        double? Qty { get; }
+        WooXSide? Side { get; }
     }
 }

@@ -194,7 +194,7 @@ public partial class WooXServer : LocalServer
             rows = trades.Where(t => t.Symbol == symbol && t.Millis >= start).OrderBy(t => t.Millis)
                 .Select(t => (JsonNode)new JsonObject
                 {
-                    ["symbol"] = t.Symbol, ["side"] = t.Side, ["executed_price"] = t.Price, ["executed_quantity"] = t.Size, ["executed_timestamp"] = t.Millis
+                    ["symbol"] = t.Symbol, ["side"] = t.Side, ["executed_price"] = t.Price, ["executed_quantity"] = t.Size, ["executed_timestamp"] = t.Millis / 1000.0
                 }).ToList();
         }
         return Page(rows, query);
