@@ -110,6 +110,8 @@ internal static partial class co
 
     public static string 냶낢() => "{냶낢}";
 
+    public static string 냶넏() => "{냶넏}";
+
     public static string 냶낥() => "{냶낥}";
 
     public static string 냶낪() => "{냶낪}";
