@@ -92,7 +92,11 @@ namespace 낣
     {
     }
 
-    internal class 낣낒
+    /// <summary>
+    /// The order book message the handlers pass (its time, asks, bids and whether it is a snapshot; the incremental
+    /// depth FillMessage tells by its event): the part's HuobiOrderBook under its hidden name.
+    /// </summary>
+    internal class 낣낒 : HuobiGlobalFullVendor.Models.HuobiOrderBook
     {
     }
 
