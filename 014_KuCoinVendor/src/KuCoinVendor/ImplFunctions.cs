@@ -1,3 +1,4 @@
+using KuCoinVendor.Futures;
 using KuCoinVendor.Internal;
 using TradingPlatform.BusinessLayer;
 namespace KuCoinVendor
