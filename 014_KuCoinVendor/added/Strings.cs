@@ -39,6 +39,10 @@ namespace KuCoinVendor
         internal static class StringTable
         {
             public static string WebSocketProtocol() => "{WebSocketProtocol}";
+            public static string SubscribeType() => "{SubscribeType}";
+            public static string UnsubscribeType() => "{UnsubscribeType}";
+            public static string TopicSeparator() => "{TopicSeparator}";
+            public static string SymbolSeparator() => "{SymbolSeparator}";
         }
     }
 }

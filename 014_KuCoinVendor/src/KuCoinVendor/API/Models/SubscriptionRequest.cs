@@ -1,4 +1,4 @@
-using KuCoinVendor.Strings;
+using static KuCoinVendor.Strings;
 using System;
 using System.Collections.Generic;
 using System.Text;
