@@ -323,8 +323,8 @@ namespace KuCoinVendor.Hub
                 // Futures klines: granularity in minutes, times in milliseconds, rows [time, open, high, low, close, volume].
                 if (requestParameters.Aggregation is not HistoryAggregationTime futuresTime || futuresTime.Period.Duration < TimeSpan.FromMinutes(1))
                     return items;
-                var rows = this.DerivativeRest.Get<double[][]>($"/api/v1/kline/query?symbol={requestParameters.SymbolId}&granularity={(int)futuresTime.Period.Duration.TotalMinutes}&from={from.ToUnixTimeMilliseconds()}&to={to.ToUnixTimeMilliseconds()}", token, out _);
-                foreach (var c in (rows ?? []).Select(r => new FuturesCandle { Time = FromMs((long)r[0]), Open = r[1], High = r[2], Low = r[3], Close = r[4], Volume = r[5] }).OrderBy(c => c.Time))
+                var rows = this.DerivativeRest.Get<global::KuCoinVendor.API.DerivativeExchange.DerivativeCandlesResult>($"/api/v1/kline/query?symbol={requestParameters.SymbolId}&granularity={(int)futuresTime.Period.Duration.TotalMinutes}&from={from.ToUnixTimeMilliseconds()}&to={to.ToUnixTimeMilliseconds()}", token, out _);
+                foreach (var c in (rows?.Candles ?? []).OrderBy(c => c.Time))
                     items.Add(new HistoryItemBar { TicksLeft = c.Time.Ticks, Open = c.Open, High = c.High, Low = c.Low, Close = c.Close, Volume = c.Volume });
                 return items;
             }
