@@ -8,5 +8,5 @@ namespace GateIOVendor.Response_Logic;
 interface IGateIOAccountInfo
 {
 	// 종목별 잔고정보
-	IReadOnlyDictionary<string, GateIOVendor.Request_Logic.IGateIOBalance> SpotBalance { get; }
+	IReadOnlyDictionary<string, global::GateIOVendor.Request_Logic.IGateIOBalance> SpotBalance { get; }
 }
