@@ -1,11 +1,10 @@
 // The part names the browser accounts' pieces under other names in its files: the sign-in details (ConnectionParameters,
 // the vendor's 낗냓), a position read from the trading site (PositionRecord, 낗냷), and, in AccountMessageGenerator, the
-// trading site's helper (LmaxHelper: WebSiteHelper as the vendor's 낗냅) and the account site (LmaxModule: LmaxFxAccount as
-// the vendor's 낗낞).
+// trading site's helper (LmaxHelper: WebSiteHelper) and the account site (LmaxModule: LmaxFxAccount).
 global using ConnectionParameters = 낗.낗냓;
 global using PositionRecord = 낗.낗냷;
-global using LmaxHelper = 낗.낗냅;
-global using LmaxModule = 낗.낗낞;
+global using LmaxHelper = LmaxVendor.WebSiteHelper;
+global using LmaxModule = LMAXVendor.LmaxFxAccount;
 using LMAXVendor;
 using TradingPlatform.PresentationLayer.Plugins;
 

@@ -69,8 +69,8 @@ namespace 낗
     }
 
     /// <summary>
-    /// The trading site's browser account (WebSiteHelper) under the names the vendor calls; its pages and page figures
-    /// (the tests, which have no browser window, give the broker's exports here).
+    /// The trading site's browser account (WebSiteHelper) under the names the vendor calls; its pages (the tests, which
+    /// have no browser window, give the broker's exports here).
     /// </summary>
     internal class 낗냅 : LmaxVendor.WebSiteHelper, 낗낪
     {
@@ -87,10 +87,6 @@ namespace 낗
         internal double 낒(string instrument) => GetMidPrice(instrument);
 
         internal virtual string 낿(ReportRequestParameters parameters, string address) => GetResponseForRequest(parameters, address);
-
-        /// <summary>A figure of the signed-in page (the account refresher's balance; the tests give the broker's here).</summary>
-        internal new virtual T GetPageValue<T>(string pageKey, string replace, Func<string, string> predicate = null) =>
-            base.GetPageValue<T>(pageKey, replace, predicate);
     }
 
     /// <summary>
@@ -185,7 +181,7 @@ namespace 낗
     /// <summary>The account refresher (AccountMessageGenerator): balance, funds and margin each second, the day's P/L.</summary>
     internal sealed class 낗낱 : AccountMessageGenerator
     {
-        public 낗낱(LmaxClient client, 낗냅 siteHelper, 낗낞 accountSite, IAccountMessageVendor vendor, string login)
+        public 낗낱(LmaxClient client, 낗냅 siteHelper, 낗낞 accountSite, LMAXVendor.LMAXVendor vendor, string login)
             : base(client, siteHelper, accountSite, vendor, login) { }
     }
 

@@ -1,6 +1,6 @@
 // Stands in for: the LMAX broker's web sites as 060's browser accounts read them: the trading site's order history and
 // account statement exports and the account site's trade statement, as CSV records of the broker's own orders, fills
-// and commission charges in a range (UTC, both ends in); and the trading site's account balance as its page shows it. Each record is quoted (the part strips one character at each
+// and commission charges in a range (UTC, both ends in). Each record is quoted (the part strips one character at each
 // end of a record); the sites' record and field separators are the caller's, since the part reads them from its hidden
 // table (markers here).
 using System.Globalization;
@@ -95,12 +95,6 @@ public sealed partial class LmaxBroker
                         Text(Math.Abs(f.Execution.Quantity) * instrument.Contract.ContractSize * f.Execution.Price), order.InstructionId,
                     };
                 }), recordSeparator, fieldSeparator);
-    }
-
-    /// <summary>The trading site's balance as its page shows it: the account's balance, grouped, two decimals, in the page's culture, with the currency.</summary>
-    public string BalanceText(CultureInfo culture)
-    {
-        lock (sync) return Balance.ToString("N2", culture) + " " + account.Currency;
     }
 
     private static string Csv(string[] header, IEnumerable<string[]> records, string recordSeparator, string fieldSeparator) =>

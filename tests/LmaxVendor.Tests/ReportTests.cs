@@ -110,16 +110,9 @@ public sealed class ReportTests
         Assert.Equal(fixture.Broker.FillsBetween(from, to).Length, report.Rows.Count);
     });
 
-    /// <summary>
-    /// The trading site, signed in: its order history and account statement pages are the broker's exports of the
-    /// report's range, its balance the broker's as the page shows it (in the page's culture; the other figures' entries
-    /// in the vendor's account message are hidden names, the page gives none).
-    /// </summary>
-    internal sealed class BrokerSite(LmaxBroker broker) : 낗.낗냅
+    /// <summary>The trading site, signed in: its order history and account statement pages are the broker's exports of the report's range.</summary>
+    private sealed class BrokerSite(LmaxBroker broker) : 낗.낗냅
     {
-        internal override T GetPageValue<T>(string pageKey, string replace, Func<string, string> predicate = null) =>
-            replace == "Balance" ? (T)Convert.ChangeType(predicate(broker.BalanceText(PageCultureInfo)), typeof(T)) : default;
-
         internal override string 낿(ReportRequestParameters parameters, string address)
         {
             var (from, to) = RangeOf(parameters);

@@ -33,7 +33,7 @@ namespace LMAXVendor
 
 		private readonly LmaxClient client;
 		private readonly LmaxModule module;
-		private readonly IAccountMessageVendor vendor;
+		private readonly LMAXVendor vendor;
 		private readonly string vendorName;
 		private readonly LmaxHelper helper;
 		private readonly Regex regex;
@@ -42,7 +42,7 @@ namespace LMAXVendor
 		/// </summary>
 		private int profitLostCounter;
 
-		internal AccountMessageGenerator(LmaxClient client, LmaxHelper helper, LmaxModule moduleType, IAccountMessageVendor vendor, string vendorName)
+		internal AccountMessageGenerator(LmaxClient client, LmaxHelper helper, LmaxModule moduleType, LMAXVendor vendor, string vendorName)
 		{
 			this.client = client;
 			this.module = moduleType;
