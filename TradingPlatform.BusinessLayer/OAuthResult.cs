@@ -10,8 +10,6 @@ public class OAuthResult
 
     public string RefreshToken { get; set; }
 
-    public DateTimeOffset AccessTokenExpiration { get; set; }
-
     /// <summary>Whether the connection signs in with the tokens saved from an earlier sign-in (007's OAuth row edits it).</summary>
     public bool UseSavedTokens { get; set; }
 }

@@ -23,7 +23,6 @@ internal static class OAuthSignIn
                 continue;
 
             result.AccessToken = result.RefreshToken = null;
-            result.AccessTokenExpiration = default;
             setting.Value = result;
 
             options.Browser = new Browser();
@@ -41,7 +40,6 @@ internal static class OAuthSignIn
 
             result.AccessToken = login.AccessToken;
             result.RefreshToken = login.RefreshToken;
-            result.AccessTokenExpiration = login.AccessTokenExpiration;
         }
     }
 
