@@ -5,22 +5,22 @@ using System.Text;
 
 namespace BacktestVendors.Tests;
 
-/// <summary>The backtest console (Console.StarterNew of this output folder) started as a child process on 127.0.0.1.</summary>
+/// <summary>The backtest console (Console.StarterNew of a folder, this output folder by default) started as a child process on 127.0.0.1.</summary>
 internal sealed class ConsoleProcess : IDisposable
 {
     private readonly StringBuilder output = new();
     public Process Process { get; }
 
-    public ConsoleProcess(params string[] args)
+    public ConsoleProcess(string folder, params string[] args)
     {
         var info = new ProcessStartInfo("dotnet")
         {
             RedirectStandardOutput = true,
             RedirectStandardError = true,
             UseShellExecute = false,
-            WorkingDirectory = AppContext.BaseDirectory
+            WorkingDirectory = folder
         };
-        info.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "Console.StarterNew.dll"));
+        info.ArgumentList.Add(Path.Combine(folder, "Console.StarterNew.dll"));
         foreach (var arg in args)
             info.ArgumentList.Add(arg);
 
@@ -59,12 +59,12 @@ internal sealed class ConsoleProcess : IDisposable
     /// Starts the console on a free port of 127.0.0.1 and waits until it listens; a port that another process took
     /// between the probe and the console's bind is given up for another one.
     /// </summary>
-    public static ConsoleProcess StartListening(out int port)
+    public static ConsoleProcess StartListening(out int port, string folder = null)
     {
         for (int attempt = 0; ; attempt++)
         {
             port = FreePort();
-            var console = new ConsoleProcess("--address", "127.0.0.1", "--port", port.ToString());
+            var console = new ConsoleProcess(folder ?? AppContext.BaseDirectory, "--address", "127.0.0.1", "--port", port.ToString());
             if (console.WaitForOutput("Waiting for a connection...", timeoutMs: 60000))
                 return console;
             string output = console.Output;
