@@ -1,8 +1,11 @@
+using ProtoBuf;
+
 namespace TradingPlatform.BusinessLayer;
 
 public partial class VariableTick
 {
     /// <summary>Whether the low price itself belongs to the range.</summary>
+    [ProtoMember(5)]
     public bool IncludeLowPrice { get; set; }
 
     public VariableTick(double lowPrice, double highPrice, bool includeLowPrice, double tickSize, double tickCost)

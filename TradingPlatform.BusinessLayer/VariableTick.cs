@@ -1,14 +1,21 @@
+using ProtoBuf;
+
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>
 /// A price step of an instrument and the money value of one step, valid from LowPrice to HighPrice (the whole price
 /// range where none is given).
 /// </summary>
+[ProtoContract(SkipConstructor = true)]
 public partial class VariableTick
 {
+    [ProtoMember(1)]
     public double LowPrice { get; set; } = double.NegativeInfinity;
+    [ProtoMember(2)]
     public double HighPrice { get; set; } = double.PositiveInfinity;
+    [ProtoMember(3)]
     public double TickSize { get; set; }
+    [ProtoMember(4)]
     public double TickCost { get; set; } = 1;
 
     public VariableTick(double tickSize)

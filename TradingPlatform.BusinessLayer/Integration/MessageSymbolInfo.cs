@@ -39,6 +39,7 @@ public partial class MessageSymbolInfo : Message
     public AvailableDerivatives AvailableFutures { get; set; }
 
     /// <summary>Price steps of the instrument (one step for all prices, or steps by price range).</summary>
+    [ProtoMember(13)]
     public List<VariableTick> VariableTickList { get; set; }
 
     public MessageSymbolInfo()

@@ -51,4 +51,33 @@ public sealed class EmulatorTests
             History.RemoveEmptyVendorFolder("Emulator");
         }
     }
+    [Fact]
+    public void Emulator_QuotesEsFromItsShippedSnapshot_InWholeStepsOfItsTick()
+    {
+        History.InitializeCore();
+
+        // The generator steps prices by the first tick of the symbol's tick list, which the snapshot carries: ES's is
+        // 0.25 (none carried, it stepped by 0.00001 and quoted 5020.12476…).
+        var info = EmulatorVendor.EmulatorVendor.GetVendorMetaData().GetDefaultConnections()[0];
+        info.Name = "Emulator " + Guid.NewGuid().ToString("N");
+        info.Settings = new List<SettingItem> { new SettingItemInteger("TimerChange", 50) };
+        var connection = Core.Instance.Connections.CreateConnection(info);
+        try
+        {
+            Assert.True(connection.Connect().Success);
+            var symbol = connection.BusinessObjects.GetSymbol("ES");
+            Assert.Equal(0.25, symbol.VariableTickList?.FirstOrDefault()?.TickSize);
+            var quotes = new ConcurrentQueue<(double Bid, double Ask)>();
+            QuoteHandler onQuote = (_, quote) => quotes.Enqueue((quote.Bid, quote.Ask));
+            symbol.NewQuote += onQuote;
+            History.WaitFor(() => quotes.Select(q => q.Bid).Distinct().Count() > 5, "generated books that move", 60);
+            symbol.NewQuote -= onQuote;
+            Assert.All(quotes.SelectMany(q => new[] { q.Bid, q.Ask }), price => Assert.Equal(0, Math.Abs(price / 0.25 - Math.Round(price / 0.25)), 9));
+        }
+        finally
+        {
+            Core.Instance.Connections.RemoveConnection(connection);
+            History.RemoveEmptyVendorFolder("Emulator");
+        }
+    }
 }
