@@ -6,6 +6,8 @@ namespace TradingPlatform.BusinessLayer;
 /// A price step of an instrument and the money value of one step, valid from LowPrice to HighPrice (the whole price
 /// range where none is given).
 /// </summary>
+// No constructor runs when read (there is no parameterless one): a member at 0 is not written, and must not read back as
+// the initializers' infinities or 1.
 [ProtoContract(SkipConstructor = true)]
 public partial class VariableTick
 {
