@@ -1,3 +1,6 @@
+using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.BusinessLayer.VolumeAnalysis.Storage;
+
 namespace TradingPlatform.BusinessLayer;
 
 public partial class HistoricalData
@@ -17,7 +20,17 @@ public partial class HistoricalData
 
         progress.Start(token =>
         {
-            var trades = this.Symbol.GetHistory(new HistoryRequestParameters
+            // Time bars are kept in the volume analysis storage: the bars of a range stored before are read back from
+            // it (unless asked to reload), the others are calculated, and the whole range is stored again.
+            var storage = this.Aggregation is HistoryAggregationTime ? Core.Instance.VolumeAnalysis.GetStorage(this.Symbol) : null;
+            var description = new VolumeAnalysisDescription { SymbolId = this.Symbol.Id, Period = this.Aggregation.GetPeriod, IncludePriceLevels = parameters?.CalculatePriceLevels == true };
+            var range = new Interval<DateTime>(bars[0].TimeLeft, bars[^1].TimeLeft);
+            var storedRanges = parameters?.ForceReload == true ? null : storage?.GetInfo(description)?.StoredIntervals;
+            var stored = storedRanges?.Count > 0
+                ? storage.Load(description, range).VolumeAnalysis.Where(d => storedRanges.Any(r => r.Contains(d.TimeLeft))).ToDictionary(d => d.TimeLeft)
+                : new Dictionary<DateTime, VolumeAnalysisData>();
+
+            var trades = bars.All(b => stored.ContainsKey(b.TimeLeft)) ? new List<HistoryItemLast>() : this.Symbol.GetHistory(new HistoryRequestParameters
             {
                 Aggregation = new HistoryAggregationTick(HistoryType.Last),
                 FromTime = bars[0].TimeLeft,
@@ -29,14 +42,16 @@ public partial class HistoricalData
             for (int i = 0; i < bars.Count && !token.IsCancellationRequested; i++)
             {
                 long end = i + 1 < bars.Count ? bars[i + 1].TicksLeft : long.MaxValue;
-                var data = new VolumeAnalysisData
+                bool calculate = !stored.TryGetValue(bars[i].TimeLeft, out var data);
+                data ??= new VolumeAnalysisData
                 {
                     TimeLeft = bars[i].TimeLeft,
                     Total = new VolumeAnalysisItem(),
                     PriceLevels = new Dictionary<double, VolumeAnalysisItem>()
                 };
+                data.PriceLevels ??= new Dictionary<double, VolumeAnalysisItem>();
 
-                foreach (var trade in trades.Where(t => t.TicksLeft >= bars[i].TicksLeft && t.TicksLeft < end && accumulator.Accepts(t)))
+                foreach (var trade in trades.Where(t => calculate && t.TicksLeft >= bars[i].TicksLeft && t.TicksLeft < end && accumulator.Accepts(t)))
                 {
                     var side = accumulator.Side(trade);
                     Add(data.Total, trade, side);
@@ -53,6 +68,9 @@ public partial class HistoricalData
                 progress.ReportBar(i);
                 this.HistoryItemVolumeAnalysisUpdated?.Invoke();
             }
+
+            if (storage != null && !token.IsCancellationRequested && stored.Count < bars.Count)
+                storage.Save(new VolumeAnalysisInterval { Description = description, Interval = range, VolumeAnalysis = bars.Select(b => b.VolumeAnalysisData).ToList() });
         });
         return progress;
     }

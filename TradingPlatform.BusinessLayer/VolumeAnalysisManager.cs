@@ -1,8 +1,27 @@
+using System.Collections.Concurrent;
+using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.BusinessLayer.Utils.Storage;
+using TradingPlatform.BusinessLayer.VolumeAnalysis.Storage;
+
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>Volume analysis calculations: of a loaded history (bar by bar) or of one range of a symbol's trades.</summary>
 public sealed class VolumeAnalysisManager
 {
+    private readonly ConcurrentDictionary<string, IVolumeAnalysisLocalStorage> storages = new();
+
+    /// <summary>
+    /// The local storage a connection's calculated volume analysis is kept in (a file in the program's volume analysis
+    /// cache folder): the one a part of the program provides, as for history, orders history and trades; null where none does.
+    /// </summary>
+    internal IVolumeAnalysisLocalStorage GetStorage(Symbol symbol) => this.storages.GetOrAdd(symbol.ConnectionId ?? string.Empty, connectionId =>
+    {
+        var storage = LocalStorageFactory.Create<IVolumeAnalysisLocalStorage>(() => null);
+        Directory.CreateDirectory(Const.VOLUME_ANALYSIS_PATH);
+        storage?.Connect(Path.Combine(Const.VOLUME_ANALYSIS_PATH, connectionId + ".db"));
+        return storage;
+    });
+
     /// <summary>Calculates each bar of the history; the history keeps the progress (HistoricalData.VolumeAnalysisCalculationProgress).</summary>
     public IVolumeAnalysisCalculationProgress CalculateProfile(HistoricalData history, VolumeAnalysisCalculationParameters parameters)
         => history.CalculateVolumeProfile(parameters);
