@@ -76,6 +76,7 @@ public class EReader
             case "orderStatus":
                 w.orderStatus(I(f[1]), f[2], M(f[3]), M(f[4]), D(f[5]), long.Parse(f[6], CultureInfo.InvariantCulture), I(f[7]), D(f[8]), I(f[9]), f[10], D(f[11]));
                 break;
+            case "updateAccountValue": w.updateAccountValue(f[1], f[2], f[3], f[4]); break;
             case "pnlSingle": w.pnlSingle(I(f[1]), M(f[2]), D(f[3]), D(f[4]), D(f[5]), D(f[6])); break;
         }
     }

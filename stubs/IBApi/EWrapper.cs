@@ -21,5 +21,6 @@ public interface EWrapper
         double realisedPNL, string accountName);
     void orderStatus(int orderId, string status, decimal filled, decimal remaining, double avgFillPrice, long permId, int parentId,
         double lastFillPrice, int clientId, string whyHeld, double mktCapPrice);
+    void updateAccountValue(string key, string value, string currency, string accountName);
     void pnlSingle(int reqId, decimal pos, double dailyPnL, double unrealizedPnL, double realizedPnL, double value);
 }

@@ -2,8 +2,9 @@
 // of stubs/IBApi (4-byte big-endian length, '\0'-separated fields, first the message name). It holds a list of
 // instruments, answers contract searches from it, streams quotes for subscribed contracts, builds daily bars, keeps
 // orders (a market order, or a limit order its price reaches, fills at once at the ask or bid and changes the portfolio,
-// which goes to the account's subscribers as a portfolio update) and streams each position's P/L (reqPnLSingle: on
-// the request and on each new mark price).
+// which goes to the account's subscribers as a portfolio update, and its cost or proceeds to the account's cash, sent
+// to them as an account value), cancels working orders, and streams each position's P/L (reqPnLSingle: on the request
+// and on each new mark price).
 using System.Buffers.Binary;
 using System.Collections.Concurrent;
 using System.Globalization;
@@ -35,6 +36,8 @@ public sealed class GatewayServer : IDisposable
     public string Accounts { get; set; } = "DU100001,DU100002";
     /// <summary>Portfolio lines sent on an account-updates subscription: account, instrument, exchange, position, average cost.</summary>
     public List<(string Account, Instrument Instrument, string Exchange, decimal Position, double AverageCost)> Portfolio { get; } = new();
+    /// <summary>Each account's cash in USD, its "TotalCashValue" account value: sent on an account-updates subscription and after each fill.</summary>
+    public ConcurrentDictionary<string, double> Cash { get; } = new() { ["DU100001"] = 100000, ["DU100002"] = 25000 };
     public ConcurrentDictionary<int, string> OrderStates { get; } = new();
     /// <summary>The exchange of the contract each order was sent on.</summary>
     public ConcurrentDictionary<int, string> OrderExchanges { get; } = new();
@@ -150,6 +153,8 @@ public sealed class GatewayServer : IDisposable
                     Send("updatePortfolio", i.ConId, i.Symbol, i.SecType, "", 0, "", i.Multiplier, l.Exchange, "", i.Currency, i.Symbol, i.Symbol,
                         l.Position, Price(i), (double)l.Position * Price(i), l.AverageCost, ((double)l.Position) * (Price(i) - l.AverageCost), 0, l.Account);
                 }
+                if (Cash.TryGetValue(f[2], out var cash))
+                    Send("updateAccountValue", "TotalCashValue", cash, "USD", f[2]);
                 break;
             case "reqPnLSingle":
             {
@@ -230,8 +235,14 @@ public sealed class GatewayServer : IDisposable
                 Send("orderStatus", id, "Filled", quantity, 0, fill, 1000 + id, 0, fill, 0, "", 0);
                 lock (Portfolio)
                     Portfolio.Add((f[20], i, f[9], buy ? quantity : -quantity, fill));
+                double multiplier = double.TryParse(i.Multiplier, NumberStyles.Float, Inv, out var m) ? m : 1;
+                double cost = (double)(buy ? quantity : -quantity) * fill * multiplier;
+                double newCash = Cash.AddOrUpdate(f[20], -cost, (_, c) => c - cost);
                 if (accountSubscribers.TryGetValue(f[20], out var subscriber))
+                {
                     SendPortfolioLine(subscriber, f[20], i, f[9]);
+                    subscriber(new object[] { "updateAccountValue", "TotalCashValue", newCash, "USD", f[20] });
+                }
                 break;
             }
             case "cancelOrder":

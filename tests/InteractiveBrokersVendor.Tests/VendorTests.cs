@@ -131,6 +131,66 @@ public sealed class VendorTests : IDisposable
         }
     }
 
+    private Symbol Aapl()
+    {
+        var found = connection.SearchSymbols(new SearchSymbolsRequestParameters { FilterName = "AAPL" }).Single();
+        return connection.GetSymbol(new GetSymbolRequestParameters { SymbolId = found.Id });
+    }
+
+    [Fact]
+    public void WorkingLimitOrder_Cancels()
+    {
+        Assert.True(Connect(server.Port).Connect().Success);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = Aapl(), Account = connection.BusinessObjects.GetAccount("DU100001"), Side = Side.Buy, OrderTypeId = OrderType.Limit,
+            Price = 180, Quantity = 5, TimeInForce = TimeInForce.Day
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Orders.Any(o => o.Id == placed.OrderId), 60000), "the working order");
+
+        var cancelled = Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = connection.BusinessObjects.Orders.Single(o => o.Id == placed.OrderId) });
+        Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Orders.All(o => o.Id != placed.OrderId), 60000), "the order gone");
+        Assert.Equal("Cancelled", server.OrderStates[int.Parse(placed.OrderId)]);
+    }
+
+    [Fact]
+    public void Position_ClosesThroughCoreClosePosition()
+    {
+        Assert.True(Connect(server.Port).Connect().Success);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = Aapl(), Account = connection.BusinessObjects.GetAccount("DU100002"), Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 5), 60000), "the position");
+
+        var closed = Core.Instance.ClosePosition(connection.BusinessObjects.Positions.Single());
+        Assert.Equal(TradingOperationResultStatus.Success, closed.Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Length == 0, 60000), "the position closed");
+        lock (server.Portfolio)
+            Assert.Equal(0, server.Portfolio.Where(l => l.Account == "DU100002").Sum(l => l.Position));
+    }
+
+    [Fact]
+    public void Accounts_ShowTheGatewaysCash_AndFollowAFill()
+    {
+        Assert.True(Connect(server.Port).Connect().Success);
+        Account Account(string id) => connection.BusinessObjects.GetAccount(id);
+        Assert.True(SpinWait.SpinUntil(() => Account("DU100001")?.Balance == 100000 && Account("DU100002")?.Balance == 25000, 60000),
+            $"balances {Account("DU100001")?.Balance} / {Account("DU100002")?.Balance}");
+        Assert.Equal("USD", Account("DU100001").AccountCurrency.Id);
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = Aapl(), Account = Account("DU100001"), Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 10
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        // 10 shares filled at the ask, 190.26
+        Assert.True(SpinWait.SpinUntil(() => Math.Abs(Account("DU100001").Balance - (100000 - 1902.6)) < 1e-6, 60000), $"balance {Account("DU100001").Balance}");
+    }
+
     [Fact]
     public void Connect_NoGatewayListening_Fails()
     {

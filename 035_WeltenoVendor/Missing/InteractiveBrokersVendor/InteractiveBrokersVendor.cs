@@ -1,8 +1,9 @@
 // The vendor proper that SmartOnlyInteractiveBrokersVendor derives from; no file of the repository holds it. Written
 // from its callers (SmartOnlyInteractiveBrokersVendor and IBClient): metadata and settings (host, port), Connect over
-// IBClient, accounts, symbols from contract details (cached), level-1 quotes, daily history bars, orders placed (on
-// the contract of the order's destination where the vendor names one) with their statuses, and the P/L of each
-// position lot the gateway streams for it (UpdatePnlSingle) after the portfolio update seeded it.
+// IBClient, accounts with their balance (the gateway's account values), symbols from contract details (cached), level-1
+// quotes, daily history bars, orders placed (on the contract of the order's destination where the vendor names one)
+// with their statuses, cancelled, positions closed by an opposite market order, and the P/L of each position lot the
+// gateway streams for it (UpdatePnlSingle) after the portfolio update seeded it.
 using System.Collections.Concurrent;
 using System.Globalization;
 using IBApi;
@@ -20,6 +21,8 @@ internal class InteractiveBrokersVendor : Vendor
     internal const string PORT_SETTING = "Port";
     protected const string SMART_EXCHANGE = "SMART";
     private static readonly TimeSpan RequestTimeout = TimeSpan.FromSeconds(10);
+    // The account value that is the account's balance: its cash, in the account's base currency.
+    private const string ACCOUNT_VALUE_BALANCE = "TotalCashValue";
 
     private protected readonly ConcurrentDictionary<string, Contract> contractsCache = new();
     private protected readonly ConcurrentDictionary<string, PnL> positionsPnlInfo = new();
@@ -33,6 +36,7 @@ internal class InteractiveBrokersVendor : Vendor
     private readonly ConcurrentDictionary<int, (List<IHistoryItem> items, ManualResetEventSlim done)> historyRequests = new();
     private readonly ConcurrentDictionary<int, (double bid, double bidSize, double ask, double askSize)> lastQuotes = new();
     private readonly ConcurrentDictionary<int, MessageOpenOrder> orders = new();
+    private readonly ConcurrentDictionary<string, MessageAccount> accountMessages = new();
     private string[] accounts = Array.Empty<string>();
     private int nextOrderId;
 
@@ -73,6 +77,7 @@ internal class InteractiveBrokersVendor : Vendor
         client.UpdatePnlSingle = Client_UpdatePnlSingle;
         client.NextValidId = m => Interlocked.Exchange(ref nextOrderId, m.OrderId);
         client.OrderStatus = Client_OrderStatus;
+        client.UpdateAccountValue = Client_UpdateAccountValue;
 
         client.Connect(host, port, 0, connectRequestParameters.CancellationToken);
         if (!client.Connected)
@@ -91,7 +96,17 @@ internal class InteractiveBrokersVendor : Vendor
     }
 
     public override IList<MessageAccount> GetAccounts(CancellationToken token) =>
-        accounts.Select(a => new MessageAccount { AccountId = a, AccountName = a }).ToList();
+        accounts.Select(a => accountMessages.TryGetValue(a, out var m) ? m : new MessageAccount { AccountId = a, AccountName = a }).ToList();
+
+    /// <summary>The account's balance comes with the account values the gateway sends on the account-updates subscription.</summary>
+    private void Client_UpdateAccountValue(IBMessageUpdateAccountValue e)
+    {
+        if (e.Key != ACCOUNT_VALUE_BALANCE || !double.TryParse(e.Value, NumberStyles.Float, CultureInfo.InvariantCulture, out var balance))
+            return;
+        var account = new MessageAccount { AccountId = e.AccountName, AccountName = e.AccountName, AssetId = e.Currency, Balance = balance };
+        accountMessages[e.AccountName] = account;
+        PushMessage(account);
+    }
 
     private void Client_Error(IBMessageError e)
     {
@@ -256,6 +271,28 @@ internal class InteractiveBrokersVendor : Vendor
         client.PlaceOrder(id, contract, order);
         return TradingOperationResult.CreateSuccess(parameters.RequestId, order.OrderId.ToString(CultureInfo.InvariantCulture));
     }
+
+    public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+    {
+        if (!int.TryParse(parameters.OrderId, NumberStyles.Integer, CultureInfo.InvariantCulture, out int id) || !orders.ContainsKey(id))
+            return TradingOperationResult.CreateError(parameters.RequestId, "Unknown order " + parameters.OrderId);
+        if (client is not { Connected: true })
+            return TradingOperationResult.CreateError(parameters.RequestId, "Not connected");
+        client.CancelOrder(id, new OrderCancel());
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+    }
+
+    /// <summary>Closes the position (or the quantity asked) by a market order of the opposite side.</summary>
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => PlaceOrder(new PlaceOrderRequestParameters
+    {
+        RequestId = parameters.RequestId,
+        Symbol = parameters.Position.Symbol,
+        Account = parameters.Position.Account,
+        Side = parameters.Position.Side == Side.Buy ? Side.Sell : Side.Buy,
+        OrderTypeId = OrderType.Market,
+        Quantity = double.IsNaN(parameters.CloseQuantity) ? parameters.Position.Quantity : parameters.CloseQuantity,
+        PositionId = parameters.Position.Id
+    });
 
     private void Client_OrderStatus(IBMessageOrderStatus e)
     {
