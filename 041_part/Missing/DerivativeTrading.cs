@@ -255,6 +255,17 @@ namespace HuobiGlobalFullVendor
                         Status = OrderStatus.Opened,
                         LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                     });
+                else
+                {
+                    // A market order fills at once, and the derivative private streams (the part's position updates)
+                    // are absent: the contract's position as the exchange now holds it is reported, as the part's
+                    // OnPositionUpdate does, and the held one a close order ended is closed.
+                    var positions = LoadDerivativePositions(parameters.CancellationToken).Where(p => p.SymbolId == parameters.SymbolId).ToList();
+                    foreach (var position in positions)
+                        PushMessage(position);
+                    if (!isOpen && positions.All(p => p.PositionId != parameters.PositionId))
+                        PushMessage(new MessageClosePosition { PositionId = parameters.PositionId });
+                }
                 return TradingOperationResult.CreateSuccess(id, answer.OrderId);
             }
             catch (Exception ex)

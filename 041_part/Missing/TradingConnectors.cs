@@ -1,8 +1,8 @@
 // The trading connectors the entry vendor's advanced mode creates (HuobiSpotTradingConnector and the three
 // derivative forms) were absent; written from their callers. The spot one adds the signed private REST API of the
 // exchange's spot account: accounts, balances, open orders, limit/market place and cancel (the part's
-// HuobiSpotOrderType/HuobiSpotOrderState name the wire values) and its private order stream (fills and the
-// exchange's cancels reach the core). The derivative forms trade their market through the signed derivative routes
+// HuobiSpotOrderType/HuobiSpotOrderState name the wire values) and its private stream (fills and the
+// exchange's cancels reach the core; the account updates carry the balances an order, fill or cancel moved). The derivative forms trade their market through the signed derivative routes
 // (DerivativeTrading.cs): the part's own derivative trading (HuobiGlobalFullVendorBase and its clients) stands on
 // absent types.
 using System.Globalization;
@@ -52,10 +52,10 @@ namespace HuobiGlobalFullVendor
                     return ConnectionResult.CreateFail(loc._("Spot account not found"), null);
                 AccountId = (string)chosen["id"];
 
-                // The account's order events: fills and the exchange's cancels reach the core.
+                // The account's order events (fills and the exchange's cancels reach the core) and its balance updates.
                 privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWss, Connection.Endpoint.ApiKey, Connection.Endpoint.SecretKey);
                 privateStream.Data += OnPrivateData;
-                privateStream.Connect(parameters.CancellationToken, 낰.낰냈.낻넁);
+                privateStream.Connect(parameters.CancellationToken, 낰.낰냈.낻넁, 낰.낰냈.낻냧);
                 return result;
             }
             catch (Exception ex)
@@ -79,6 +79,23 @@ namespace HuobiGlobalFullVendor
         /// </summary>
         private void OnPrivateData(string channel, JToken data)
         {
+            if (channel == 낰.낰냈.낻냧 && data != null)
+            {
+                // An account update (the part's HuobiBalanceUpdate): a currency's balance and available amount after
+                // a change; the part's spot vendor takes those of its own account only.
+                var balance = data.ToObject<HuobiBalanceUpdate>();
+                if (balance.AccountId == AccountId)
+                    PushMessage(new MessageCryptoAssetBalances
+                    {
+                        AccountId = AccountId,
+                        AssetId = balance.Currency.ToUpperInvariant(),
+                        AvailableBalance = balance.Available,
+                        ReservedBalance = balance.Balance - balance.Available,
+                        TotalBalance = balance.Balance,
+                        Equity = balance.Balance
+                    });
+                return;
+            }
             if (!channel.StartsWith("orders#") || data == null)
                 return;
             var update = data.ToObject<낣.HuobiGlobalOrderUpdate>();

@@ -1,9 +1,11 @@
 // Stands in for: the Huobi Global exchange's account side, for 041's vendor in advanced mode (the rest of the server
 // is HuobiTestServer.cs). The spot private WebSocket /ws/v2: {"action":"ping"} on connect, a signed "req auth" (the
 // Base64 HMAC-SHA256 of GET, host, path and the sorted accessKey/signatureMethod/signatureVersion/timestamp joined by
-// SignatureSeparator), "sub" of orders#* or orders#{symbol} after it, then the account's order events as the orders
-// are worked: a fill of a resting limit order (Fill) moves its funds, adds a match result and pushes a "trade" event;
-// a cancel (REST or the exchange's own, ExchangeCancel) pushes a "cancellation". The derivative markets' signed
+// SignatureSeparator), "sub" of orders#* or orders#{symbol} and of accounts.update#1 or #2 after it, then the account's
+// order events as the orders are worked: a fill of a resting limit order (Fill) moves its funds, adds a match result
+// and pushes a "trade" event; a cancel (REST or the exchange's own, ExchangeCancel) pushes a "cancellation"; each
+// currency whose funds an order's place, fill or cancel moved is pushed on accounts.update (its balance and available
+// amount after the change, with the change type). The derivative markets' signed
 // private routes (POST, JSON body) under /api/v1/contract_, /linear-swap-api/v1/swap_ and /swap-api/v1/swap_:
 // account_info, position_info, openorders, order, cancel, hisorders and matchresults (paged, over the last create_date
 // days; a filled order is one fill). Margin accounts per coin (futures) or per contract (swaps) hold a balance; a
@@ -96,6 +98,8 @@ public sealed partial class HuobiTestServer
                 : ((string)symbol["base-currency"], amount, (string)symbol["quote-currency"], amount * price);
             balances[(paid, "frozen")] -= cost;
             balances[(got, "trade")] = balances.GetValueOrDefault((got, "trade")) + gain;
+            PushAccountUpdate(paid, "order.match");
+            PushAccountUpdate(got, "order.match");
             order["filled-amount"] = filled.ToString(CultureInfo.InvariantCulture);
             order["state"] = filled == size ? "filled" : "partial-filled";
             var tradeId = ++nextOrderId;
@@ -151,6 +155,27 @@ public sealed partial class HuobiTestServer
         return sent;
     }
 
+    /// <summary>Sends a currency's funds after a change to the private sessions signed in and subscribed to the account updates.</summary>
+    private void PushAccountUpdate(string currency, string changeType)
+    {
+        var available = balances.GetValueOrDefault((currency, "trade"));
+        var data = new JsonObject
+        {
+            ["currency"] = currency, ["accountId"] = AccountId, ["balance"] = (available + balances.GetValueOrDefault((currency, "frozen"))).ToString(CultureInfo.InvariantCulture),
+            ["available"] = available.ToString(CultureInfo.InvariantCulture), ["changeType"] = changeType, ["accountType"] = "trade",
+            ["changeTime"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+        };
+        foreach (var session in Sessions.Where(s => s.Path == PRIVATE_PATH && s.State.ContainsKey(AUTHED)))
+        {
+            var topics = (HashSet<string>)session.State[TOPICS];
+            string channel;
+            lock (topics)
+                channel = topics.FirstOrDefault(t => t.StartsWith("accounts.update#"));
+            if (channel != null)
+                session.Send(new JsonObject { ["action"] = "push", ["ch"] = channel, ["data"] = data.DeepClone() }.ToJsonString());
+        }
+    }
+
     private void OnPrivateConnected(WebSocketSession session) =>
         session.Send(new JsonObject { ["action"] = "ping", ["data"] = new JsonObject { ["ts"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() } }.ToJsonString());
 
@@ -176,7 +201,7 @@ public sealed partial class HuobiTestServer
             else
                 reply["data"] = new JsonObject();
         }
-        else if (action is "sub" or "unsub" && channel != null && channel.StartsWith("orders#"))
+        else if (action is "sub" or "unsub" && channel != null && (channel.StartsWith("orders#") || channel is "accounts.update#1" or "accounts.update#2"))
         {
             if (!session.State.ContainsKey(AUTHED))
             {

@@ -392,7 +392,9 @@ public sealed partial class HuobiTestServer : LocalServer
                 ["price"] = price.ToString(CultureInfo.InvariantCulture), ["filled-amount"] = amount.ToString(CultureInfo.InvariantCulture),
                 ["created-at"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["role"] = "taker"
             });
+            PushAccountUpdate(gotCurrency, "order.match");
         }
+        PushAccountUpdate(currency, isLimit ? "order.place" : "order.match");
 
         orders[id] = new JsonObject
         {
@@ -420,6 +422,7 @@ public sealed partial class HuobiTestServer : LocalServer
         var (currency, cost) = isBuy ? ((string)symbol["quote-currency"], amount * double.Parse((string)order["price"], CultureInfo.InvariantCulture)) : ((string)symbol["base-currency"], amount);
         balances[(currency, "frozen")] -= cost;
         balances[(currency, "trade")] = balances.GetValueOrDefault((currency, "trade")) + cost;
+        PushAccountUpdate(currency, "order.cancel");
         order["state"] = "canceled";
         PushOrderEvent(order, new JsonObject { ["eventType"] = "cancellation", ["lastActTime"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() });
         return Ok(JsonValue.Create(id));

@@ -283,3 +283,65 @@ public sealed partial class HuobiVendorTests
         }
     }
 }
+
+public sealed partial class HuobiVendorTests
+{
+    // Job (issue 34, 1): the spot balances follow an order and its fill on the account-update topic, as the core's
+    // connection holds them, without a reconnect.
+    [Fact]
+    public void SpotBalances_FollowAnOrderAndItsFill_WithoutReconnect()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        fixture.Server.SetBalance("usdt", 1000);
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        try
+        {
+            var account = Assert.IsType<CryptoAccount>(connection.BusinessObjects.Accounts.Single(a => a.Id == fixture.Server.AccountId.ToString()));
+            bool Holds(string asset, double available, double reserved) =>
+                account.TryGetAssetBalances(asset, out var b) && Math.Abs(b.AvailableBalance - available) < 1e-9 && Math.Abs(b.ReservedBalance - reserved) < 1e-9;
+            var btc = fixture.Server.Balance("btc", "trade");
+
+            var placed = connection.Vendor.PlaceOrder(Order("btcusdt", Side.Buy, OrderType.Limit, 2, 90));
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            Assert.True(WaitFor(() => Holds("USDT", 820, fixture.Server.Balance("usdt", "frozen"))));
+
+            fixture.Server.Fill(long.Parse(placed.OrderId), 2);
+            Assert.True(WaitFor(() => Holds("USDT", 820, fixture.Server.Balance("usdt", "frozen")) && Holds("BTC", btc + 2, 0)));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    // Job (issue 34, 2): a coin-margined future's market order reports its position to the core at once (no
+    // reconnect), and the order that closes it ends it.
+    [Fact]
+    public void FuturesMarketOrder_ReportsItsPosition_WithoutReconnect()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        fixture.Server.SetMargin("futures", "BTC", 10);
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        try
+        {
+            fixture.Server.AddTrade("BTC240628", DateTime.UtcNow, 100, 1);
+            Assert.Equal(TradingOperationResultStatus.Success, connection.Vendor.PlaceOrder(Order("BTC240628", Side.Buy, OrderType.Market, 3)).Status);
+            Assert.True(WaitFor(() => Core.Instance.Positions.Any(p => p.Connection == connection && p.Symbol.Id == "BTC240628")));
+            var position = Core.Instance.Positions.Single(p => p.Connection == connection);
+            Assert.Equal(("BTC240628LONG", Side.Buy, 3d, 100d), (position.Id, position.Side, position.Quantity, position.OpenPrice));
+
+            Assert.Equal(TradingOperationResultStatus.Success, connection.Vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.Id, CancellationToken = CancellationToken.None }).Status);
+            Assert.True(WaitFor(() => !Core.Instance.Positions.Any(p => p.Connection == connection)));
+        }
+        finally
+        {
+            foreach (var position in connection.Vendor.GetPositions(CancellationToken.None))
+                connection.Vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None });
+            connection.Disconnect();
+        }
+    }
+}
