@@ -648,6 +648,10 @@ namespace PoloniexVendor.PoloniexAPI
                     var wallet = update[2].Value<string>() == "m" ? PoloniexAccountType.Margin : PoloniexAccountType.Spot;
                     foreach (var account in (await GetAccounts()).Where(a => a.Type == wallet))
                         OnAccountsChanged?.Invoke(account);
+                    // The exchange wallet's balances: the vendor reads them again on the sockets' connect event (its
+                    // OnConnectSockets, which pushes the balances that changed), its one refresh of them.
+                    if (wallet == PoloniexAccountType.Spot)
+                        OnConnectSockets?.Invoke();
                     break;
                 }
             }

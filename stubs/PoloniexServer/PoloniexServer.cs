@@ -114,7 +114,9 @@ public sealed class PoloniexExchange : LocalServer
 
     /// <summary>
     /// The order is matched in full: the account channel gets the trade and the order's end, a margin order opens or
-    /// changes the pair's position.
+    /// changes the pair's position, an exchange order is booked into the exchange wallet's balances (a pair "BTC_ETH"
+    /// trades ETH for BTC; the fee, in BTC, as the trade gives it) and each changed balance is pushed ("b": currency
+    /// id, wallet "e", the change).
     /// </summary>
     public void Fill(long orderNumber)
     {
@@ -130,6 +132,15 @@ public sealed class PoloniexExchange : LocalServer
             var current = Positions.GetValueOrDefault(order.Pair);
             var amount = current.Amount + signed;
             Positions[order.Pair] = (amount, amount == 0 ? 0 : current.Amount == 0 ? order.Rate : current.BasePrice);
+        }
+
+        var changes = new List<JArray>();
+        if (!order.Margin)
+        {
+            var (quote, baseCurrency) = (order.Pair.Split('_')[0], order.Pair.Split('_')[1]);
+            var fee = total * feeRate;
+            changes.Add(Book(baseCurrency, order.Buy ? order.StartingAmount : -order.StartingAmount));
+            changes.Add(Book(quote, order.Buy ? -total - fee : total - fee));
         }
 
         var date = DateTime.UtcNow;
@@ -151,9 +162,25 @@ public sealed class PoloniexExchange : LocalServer
             });
         }
 
-        SendAccount(
+        SendAccount(new[]
+        {
             new JArray("t", tradeId, Num(order.Rate), Num(order.StartingAmount), Num(feeRate), order.Margin ? 2 : 0, order.Number, Num(total * feeRate), Date(date), null, Num(total)),
-            new JArray("o", order.Number, "0.00000000", "f", null));
+            new JArray("o", order.Number, "0.00000000", "f", null)
+        }.Concat(changes).ToArray());
+    }
+
+    /// <summary>Adds a change to a currency's available balance (its value in BTC follows at the pair's last price) and gives its "b" update.</summary>
+    private JArray Book(string currency, double change)
+    {
+        lock (sync)
+        {
+            var (available, onOrders, _) = balances.GetValueOrDefault(currency);
+            available += change;
+            var btcValue = currency == "BTC" ? available + onOrders : (available + onOrders) * (pairs.TryGetValue("BTC_" + currency, out var pair) ? pair.Last : 0);
+            balances[currency] = (available, onOrders, btcValue);
+        }
+
+        return new JArray("b", currencies[currency], "e", Num(change));
     }
 
     private const string PublicPath = "/{낒넎}", CommandKey = "{낒냤}", Currencies = "{낒냬}", Tickers = "{낒납}", ChartData = "{낒낷}",

@@ -93,6 +93,12 @@ public sealed class BehindGuardPoloniexVendor : Vendor
                 PushMessage(p.ToMessageClosePosition());
                 positions.Remove(p.Symbol);
             };
+            // As PoloniexVendor.OnConnectSockets: the balances are read again and pushed.
+            client.OnConnectSockets += () =>
+            {
+                foreach (var balance in GetCryptoAssetBalances(CancellationToken.None))
+                    PushMessage(balance);
+            };
 
             foreach (var order in client.GetAllOpenOrdersAndMargin().Result)
                 orders.Add(order.OrderId, order);
@@ -146,7 +152,7 @@ public sealed class BehindGuardPoloniexVendor : Vendor
     }).ToList();
 
     /// <summary>
-    /// As PoloniexVendor.UpdatedCryptoBalances: balances of the margin account, valued in USD through BTC_USDT.
+    /// As PoloniexVendor.UpdatedCryptoBalances: balances of the account its L.MarginAccount names, valued in USD through BTC_USDT.
     /// </summary>
     public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
     {
@@ -156,7 +162,7 @@ public sealed class BehindGuardPoloniexVendor : Vendor
             .Where(pair => client.Currencies.ContainsKey(pair.Key))
             .Select(pair => new MessageCryptoAssetBalances
             {
-                AccountId = "Margin",
+                AccountId = L.MarginAccount,
                 AssetId = client.Currencies[pair.Key].Id.ToString(),
                 AvailableBalance = pair.Value.Available,
                 ReservedBalance = pair.Value.OnOrders,

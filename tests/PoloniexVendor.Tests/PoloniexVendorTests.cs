@@ -158,4 +158,33 @@ public sealed class PoloniexVendorTests
         var position = Core.Instance.GetPositionById("BTC_ETH", fixture.Connection.Id);
         Assert.Equal((Side.Buy, 3d, 0.05, "148"), (position.Side, position.Quantity, position.OpenPrice, position.Symbol.Id));
     }
+
+    [Fact]
+    public void ExchangeBalances_ShowOnTheCryptoAccount_AndFollowAFill()
+    {
+        // Job (issue 36, 1): the fed balances are on the crypto account (EXCHANGE) from the connect on, and an exchange
+        // order's fill moves them without a reconnect (the account channel's balance message "b").
+        var exchange = Assert.IsType<CryptoAccount>(fixture.Connection.BusinessObjects.GetAccount("EXCHANGE"));
+        bool Holds(string asset, double available) => exchange.TryGetAssetBalances(asset, out var b) && Math.Abs(b.AvailableBalance - available) < 1e-9;
+        Assert.True(Holds("28", 1.5) && Holds("267", 10), "the balances at connect");
+        try
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Connection.BusinessObjects.GetSymbol("148"), Account = exchange, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 0.05, Quantity = 2,
+                TimeInForce = TimeInForce.GTC
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
+
+            fixture.Server.Fill(long.Parse(placed.OrderId));
+            // 2 ETH bought for 0.1 BTC and a fee of 0.000125 BTC
+            fixture.WaitFor(() => Holds("267", 12) && Holds("28", 1.399875), "the balances after the fill");
+        }
+        finally
+        {
+            fixture.Server.SetBalance("BTC", 1.5, 0.5, 2);
+            fixture.Server.SetBalance("ETH", 10, 0, 0.5);
+        }
+    }
 }

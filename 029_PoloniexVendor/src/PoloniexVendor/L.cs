@@ -100,9 +100,10 @@ namespace PoloniexVendor
         public static string BtcUsdtPair = "BTC_USDT";
         public static string UsdtName = "USDT";
         /// <summary>
-        /// Account id given to every crypto balance message.
+        /// Account id given to every crypto balance message: the one crypto account's, the exchange (spot) account
+        /// (PoloniexConstants.GetAccount), whose id is its name, as the order and trade messages name it.
         /// </summary>
-        public static string MarginAccount = "Margin";
+        public static string MarginAccount = Resources.PoloniexResources.Exchange;
 
         public static string DisconnectedAt = "Disconnected At";
     }
