@@ -171,14 +171,14 @@ public sealed class CryptoComServer : IDisposable
         return view;
     }
 
-    /// <summary>Takes the order, pushes it as accepted and matches it.</summary>
+    /// <summary>Takes the order, pushes it as accepted and matches it; a market order (no price) has limit_price 0, a number as the part reads it.</summary>
     private string Place(string owner, JObject request)
     {
         string id = (nextOrder++).ToString();
         long now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
         var order = new JObject { ["order_id"] = id, ["owner"] = owner, ["client_oid"] = request["client_oid"], ["instrument_name"] = request["instrument_name"],
             ["side"] = request["side"], ["order_type"] = ((string)request["type"] ?? "LIMIT").ToUpperInvariant(), ["type"] = request["type"],
-            ["limit_price"] = request["price"], ["price"] = request["price"], ["quantity"] = request["quantity"], ["time_in_force"] = request["time_in_force"],
+            ["limit_price"] = request["price"] ?? 0.0, ["price"] = request["price"], ["quantity"] = request["quantity"], ["time_in_force"] = request["time_in_force"],
             ["status"] = "ACTIVE", ["cumulative_quantity"] = 0.0, ["cumulative_value"] = 0.0, ["avg_price"] = 0.0, ["create_time"] = now, ["update_time"] = now };
         allOrders[id] = order;
         PushUser(owner, "user.order", View(order));

@@ -159,6 +159,21 @@ public class CryptoComTradingTests : IDisposable
             history.Select(h => (h.OrderId, h.Status)).OrderBy(h => h.OrderId));
     }
 
+    // Fault: the replacement exchange wrote a market order's limit_price as null, which the part reads as a number: its
+    // user.order pushes failed to parse, so it never closed, and the order history read failed as a whole.
+    [Fact]
+    public void MarketOrderClosesAndIsListedInTheOrderHistory()
+    {
+        var vendor = Connect("key1", "secret1");
+        Order(Connect("key2", "secret2", false), Side.Sell, 101, 1);
+
+        string id = Order(vendor, Side.Buy, 0, 1, a.o.낙()).OrderId;
+
+        Wait<MessageCloseOrder>(c => c.OrderId == id);
+        var history = vendor.GetOrdersHistory(new OrdersHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddHours(1) });
+        Assert.Equal(OrderStatus.Filled, Assert.Single(history, h => h.OrderId == id).Status);
+    }
+
     // Fault: the trade history's progress over full pages went below its start (it took end - to as the distance walked).
     [Fact]
     public void TradeHistoryProgressGrowsOverFullPages()
