@@ -2,7 +2,8 @@
 // spot.usertrades, spot.balances, futures.orders, futures.usertrades, futures.positions, futures.balances; auth {method, KEY, SIGN} with
 // SIGN = hex(HMAC-SHA512(secret, SignPrefix + channel + SignMiddle + time)), method AuthMethod, the three texts set by
 // the caller as the vendor's own hidden strings give them; futures ones scoped to the user id),
-// the exchange's own fills and cancels of resting orders pushed on them, balance changes, USDT-settled positions kept
+// the exchange's own fills and cancels of resting orders pushed on them, balance changes, a spot market order's fill (at
+// its pair's last trade, booked into the spot balances), USDT-settled positions kept
 // from the fills, amending resting orders (spot PATCH /spot/orders/{id} one field a call, futures PUT
 // /futures/usdt/orders/{id}), and the REST routes of positions, the account's fills (spot /spot/my_trades, futures
 // /futures/usdt/my_trades_timerange) and finished orders (spot /spot/orders?status=finished, futures
@@ -112,6 +113,23 @@ public sealed partial class GateIOTestServer
 
         fill["market"] = o.Market;
         lock (fills) fills.Add(fill);
+    }
+
+    /// <summary>A spot market order's fill: pushed as any fill, then booked into the spot balances (the cost and the fee,
+    /// in the quote currency as the fill says, against the base amount) and the two changed balances pushed.</summary>
+    private void FillSpotMarket(OrderRow o, double price)
+    {
+        Fill(o.Id, o.Amount, price);
+        string[] currencies = o.Symbol.Split('_');
+        double sign = o.Side == "buy" ? 1 : -1, value = o.Amount * price;
+        Book(currencies[0], sign * o.Amount);
+        Book(currencies[1], -sign * value - value * 0.001);
+    }
+
+    private void Book(string currency, double change)
+    {
+        var (available, locked) = spotAccounts.GetValueOrDefault(currency);
+        SetSpotAccount(currency, available + change, locked);
     }
 
     /// <summary>The exchange cancels a resting order on its own (e.g. self-trade prevention, delisting).</summary>

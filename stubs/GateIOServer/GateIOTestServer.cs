@@ -189,11 +189,16 @@ public sealed partial class GateIOTestServer : LocalServer
                     return Fail(400, "INVALID_CURRENCY_PAIR", "Invalid currency pair " + pair);
                 var o = new OrderRow(Interlocked.Increment(ref nextId).ToString(), "spot", pair, (string)b["side"], (string)b["type"],
                     b["price"] == null ? 0 : double.Parse((string)b["price"], CultureInfo.InvariantCulture), double.Parse((string)b["amount"], CultureInfo.InvariantCulture));
-                // A market order fills at once; a limit order rests.
-                o.Open = o.Type == "limit";
-                o.FinishAs = o.Open ? null : "filled";
+                // A market order fills at once at the pair's last trade (its fill, the finished order and the new balances
+                // pushed); a limit order rests.
+                JsonObject last;
+                lock (spotTrades) last = spotTrades.Where(t => (string)t["currency_pair"] == pair).MaxBy(t => long.Parse((string)t["create_time_ms"]));
+                if (o.Type == "market" && last == null)
+                    return Fail(400, "ORDER_POC_IMMEDIATE", "No trade to fill a market order at");
                 orders[o.Id] = o;
-                if (o.Open)
+                if (o.Type == "market")
+                    FillSpotMarket(o, double.Parse((string)last["price"], CultureInfo.InvariantCulture));
+                else
                     PushOrder(o, "put", null);
                 var reply = SpotOrder(o);
                 reply["status"] = o.Open ? "open" : "closed";

@@ -55,6 +55,28 @@ public sealed class AccountStreamTests
         fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
     }
 
+    // Fault: a spot market order filled on the exchange but nothing was pushed (no trade reached the core) and no fill was
+    // booked into the balances. It fills at the pair's last trade (20): its trade and the new balances come over the stream.
+    [Fact]
+    public void SpotMarketOrder_FillsAndBringsItsTradeAndBalances()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotUserTrades, "SOL_USDC") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotBalances, ""), "the signed channels");
+        fixture.Server.SetSpotAccount("USDC", 1000);
+        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("USDC", out var usdc) && usdc.TotalBalance == 1000, "the USDC balance");
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Private.BusinessObjects.GetSymbol("SOL_USDC"), Account = fixture.SpotAccount, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 2, TimeInForce = TimeInForce.IOC
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        fixture.WaitFor(() => fixture.Private.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the trade");
+        Assert.Equal((Side.Buy, 20d, 2d), fixture.Private.BusinessObjects.Trades.Where(t => t.OrderId == placed.OrderId).Select(t => (t.Side, t.Price, t.Quantity)).Single());
+        // 40 and the fee of 0.1 % paid in USDC, 2 SOL received
+        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("USDC", out var usdc) && Math.Abs(usdc.TotalBalance - 959.96) < 1e-9, "the USDC balance after the fill");
+        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("SOL", out var sol) && sol.TotalBalance == 2, "the SOL balance after the fill");
+    }
+
     // Job: close position (the positions screen's close, which the vendor refused): a long contract position is closed by
     // a market order selling its whole size, reduce-only, as the part's private client sends it; its fill takes it away.
     [Fact]

@@ -4,7 +4,7 @@ using TradingPlatform.BusinessLayer;
 namespace GateIOVendor.Tests;
 
 /// <summary>
-/// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, the BTC_USDT perpetual, the BTC-settled BTC_USD perpetual, minute candles and trades
+/// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, SOL_USDC with a trade (its market orders' price), the BTC_USDT perpetual, the BTC-settled BTC_USD perpetual, minute candles and trades
 /// of BTC_USDT, USDT and BTC spot balances), the part's endpoints pointed at it, the core initialized from the output
 /// folder, and two connected connections: public (Autodetect) and private (Real, keyed).
 /// </summary>
@@ -31,6 +31,8 @@ public sealed class GateIOFixture : IDisposable
         Server.AddSpotCandle("BTC_USDT", "1m", HistoryStart.AddMinutes(1), 105, 105, 102, 103, 1);
         Server.AddSpotTrade("BTC_USDT", HistoryStart.AddSeconds(10), 100, 1, "buy");
         Server.AddSpotTrade("BTC_USDT", HistoryStart.AddSeconds(40), 105, 2, "sell");
+        Server.AddPair("SOL_USDC", "SOL", "USDC", 2, 2, 0.01);
+        Server.AddSpotTrade("SOL_USDC", HistoryStart, 20, 1, "buy");
         Server.SetSpotAccount("USDT", 900, 100);
         Server.SetSpotAccount("BTC", 0.5);
 
