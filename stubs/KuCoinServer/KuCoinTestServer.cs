@@ -3,7 +3,8 @@
 // which moves on by its interval once passed) and klines, timestamp, klines, trade histories, bullet-public/private tokens, accounts, orders) and the WebSocket feed (welcome, ping/pong, topic
 // subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Each token has its own endpoint; only a connection
 // opened with a bullet-private token may subscribe the private topics, where the account's order changes are
-// pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange),
+// pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange; a
+// market order fills at once at its symbol's last trade, a spot one booked into the trade accounts),
 // and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
 // position.change on /contract/position:{symbol}); a changed account row is pushed on /account/balance, a changed futures
 // wallet (GET /api/v1/account-overview?currency=) on /contractAccount/wallet (availableBalance.change, orderMargin.change). Private requests are checked like the exchange does:
@@ -100,13 +101,13 @@ public sealed class KuCoinTestServer : LocalServer
     }
 
     /// <summary>Sets an account row (a deposit, transfer or trade at the exchange); connected private sessions get the balance change.</summary>
-    public void SetAccount(string currency, string type, double balance, double holds = 0)
+    public void SetAccount(string currency, string type, double balance, double holds = 0, string relation = "transfer")
     {
         accounts[(currency, type)] = (balance, holds);
         PushPrivate("/account/balance", "account.balance", new JsonObject
         {
             ["currency"] = currency, ["total"] = Num(balance), ["available"] = Num(balance - holds), ["hold"] = Num(holds),
-            ["relationEvent"] = type + ".transfer", ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
+            ["relationEvent"] = type + "." + relation, ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
         });
     }
 
@@ -271,10 +272,16 @@ public sealed class KuCoinTestServer : LocalServer
             var size = double.Parse(body["size"]!.ToString(), CultureInfo.InvariantCulture);
             if (futures && size != Math.Floor(size))
                 return Fail(400, "100001", "size must be whole contracts");
+            TradeRow last;
+            lock (trades) last = trades.Where(t => t.Symbol == symbol).MaxBy(t => t.Time);
+            if (type == "market" && last == null)
+                return Fail(400, "400100", "no trade to fill a market order at");
             var order = new OrderRow("o" + Interlocked.Increment(ref nextId), symbol, (string)body["side"], type, price,
                 size, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()) { Futures = futures };
             orders[order.Id] = order;
             PushOrderChange(order, "open", "open");
+            if (type == "market")
+                FillMarket(order, last.Price);
             return Ok(new JsonObject { ["orderId"] = order.Id });
         }
 
@@ -332,6 +339,23 @@ public sealed class KuCoinTestServer : LocalServer
             PushOrderChange(order, "filled", "done");
         if (order.Futures)
             MovePosition(order.Symbol, order.Side == "buy" ? size : -size, price);
+    }
+
+    /// <summary>A market order fills at once at its symbol's last trade; a spot one is booked into the trade accounts (the
+    /// base size against its value in the quote currency), whose changes are pushed.</summary>
+    private void FillMarket(OrderRow order, double price)
+    {
+        Fill(order.Id, price, order.Size);
+        if (order.Futures)
+            return;
+        SymbolRow symbol;
+        lock (symbols) symbol = symbols.First(s => s.Symbol == order.Symbol);
+        double sign = order.Side == "buy" ? 1 : -1;
+        foreach (var (currency, change) in new[] { (symbol.Base, sign * order.Size), (symbol.Quote, -sign * order.Size * price) })
+        {
+            var (balance, holds) = accounts.GetValueOrDefault((currency, "trade"));
+            SetAccount(currency, "trade", balance + change, holds, "setted");
+        }
     }
 
     private void MovePosition(string symbol, double signed, double price)

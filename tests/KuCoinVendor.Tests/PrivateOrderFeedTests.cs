@@ -56,6 +56,40 @@ public sealed class PrivateOrderFeedTests
             Core.Instance.OrderRemoved -= onRemoved;
         }
     }
+
+    // Fault: a market order stayed open at the exchange until the caller filled it, and no fill was booked into the
+    // balances. It fills at once at the symbol's last trade (2000): the trade and the new balances come over the feed.
+    [Fact]
+    public void MarketOrderFills_TheTradeAndTheBalancesReachTheCore()
+    {
+        using var server = new KuCoinServer.KuCoinTestServer(KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        server.AddSymbol("ETH-USDT", "ETH", "USDT", 0.0001, 10000, 0.0000001, 0.01);
+        server.AddTrade("ETH-USDT", DateTime.UtcNow, 2000, 1, "buy");
+        server.SetAccount("USDT", "trade", 1000);
+        var connection = BehindGuardKuCoinVendor.CreateConnection(server.HttpUrl, string.Empty, KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        var connected = connection.Connect();
+        Assert.True(connected.Success, connected.Message);
+        try
+        {
+            var account = Assert.IsType<CryptoAccount>(connection.BusinessObjects.Accounts.Single());
+            fixture.WaitFor(() => server.IsSubscribed("/spotMarket/tradeOrders") && server.IsSubscribed("/account/balance"), "the private topics");
+
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("ETH-USDT"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 0.25, TimeInForce = TimeInForce.GTC
+            });
+
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            fixture.WaitFor(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the trade");
+            Assert.Equal((Side.Buy, 2000d, 0.25), connection.BusinessObjects.Trades.Where(t => t.OrderId == placed.OrderId).Select(t => (t.Side, t.Price, t.Quantity)).Single());
+            fixture.WaitFor(() => account.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance == 500) && account.Balances.Any(b => b.AssetId == "ETH" && b.TotalBalance == 0.25), "the balances after the fill");
+            Assert.Null(Core.Instance.GetOrderById(placed.OrderId, connection.Id));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }
 
 [Collection(KuCoinCollection.Name)]
