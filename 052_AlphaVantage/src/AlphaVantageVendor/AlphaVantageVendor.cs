@@ -798,8 +798,8 @@ namespace AlphaVantageVendor
 
         private static void ProcessHistoryStringDataCrypto(string value, List<IHistoryItem> historyItems)
         {
-            // In crypto rows the volume is read from column 10, so any row shorter than 11 columns
-            // is skipped.
+            // Crypto rows are time, OHLC in the market currency, OHLC in USD, volume (column 9) and
+            // market cap (column 10); any row shorter than 11 columns is skipped.
             var columns = value.Split(',');
 
             if (columns.Length < 11)
@@ -814,7 +814,7 @@ namespace AlphaVantageVendor
                 High = double.Parse(columns[2].Trim(), System.Globalization.CultureInfo.InvariantCulture),
                 Low = double.Parse(columns[3].Trim(), System.Globalization.CultureInfo.InvariantCulture),
                 Close = double.Parse(columns[4].Trim(), System.Globalization.CultureInfo.InvariantCulture),
-                Volume = double.Parse(columns[10].Trim(), System.Globalization.CultureInfo.InvariantCulture)
+                Volume = double.Parse(columns[9].Trim(), System.Globalization.CultureInfo.InvariantCulture)
             };
 
             historyItems.Add(bar);
