@@ -17,7 +17,8 @@ namespace 냯
 	/// <summary>
 	/// Trading-mode client: the info-mode client plus the wallet's account (clearinghouseState), spot balances
 	/// (spotClearinghouseState), open orders (frontendOpenOrders), fills of a period, signed actions (order, cancel) posted
-	/// to {rest}exchange, and the wallet's streams: order status updates (orderUpdates) and new fills (userFills).
+	/// to {rest}exchange, and the wallet's streams: order status updates (orderUpdates), new fills (userFills) and the
+	/// account as it changes (clearinghouseState).
 	/// </summary>
 	internal class 냯냭 : 낣.낣낹
 	{
@@ -28,6 +29,9 @@ namespace 냯
 		public event Action<HyperliquidOpenOrder> OrderUpdated;
 
 		public event Action<HyperliquidUserFill> Filled;
+
+		/// <summary>The wallet's account (value and positions) as the exchange pushes it after a change.</summary>
+		public event Action<HyperliquidClearinghouseState> AccountChanged;
 
 		public string User => Settings.User;
 
@@ -48,6 +52,7 @@ namespace 냯
 				return false;
 			SubscribeUser("orderUpdates", User);
 			SubscribeUser("userFills", User);
+			SubscribeUser("clearinghouseState", User);
 			return true;
 		}
 
@@ -74,6 +79,10 @@ namespace 냯
 					if (fills.IsSnapshot != true)
 						foreach (var fill in fills.Trades ?? Array.Empty<HyperliquidUserFill>())
 							Filled?.Invoke(fill);
+					break;
+				case "clearinghouseState":
+					if (data?.ToObject<HyperliquidAccountStateResponse>()?.AccountInfo is { } state)
+						AccountChanged?.Invoke(state);
 					break;
 			}
 		}
@@ -164,12 +173,22 @@ namespace 냯
 	internal class 냯너 : 낣.낣내
 	{
 		private readonly 냯냭 client;
+		private readonly HashSet<string> positionIds = new();
 
 		public 냯너(냯냭 client) : base(client)
 		{
 			this.client = client;
 			client.OrderUpdated += order => PushMessage(order.Status == HyperliquidVendor.Reserved.OrderStatuses.Open ? ToMessage(order) : new MessageCloseOrder { OrderId = order.Oid.ToString() });
 			client.Filled += fill => PushMessage(ToTrade(fill));
+			client.AccountChanged += OnAccountChanged;
+		}
+
+		/// <summary>The account pushed after a change: its value and its positions.</summary>
+		private void OnAccountChanged(HyperliquidClearinghouseState state)
+		{
+			PushMessage(ToAccount(state));
+			foreach (var message in ToPositions(state))
+				PushMessage(message);
 		}
 
 		public override IList<MessageAccount> GetAccounts(CancellationToken token)
@@ -180,22 +199,27 @@ namespace 냯
 				PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
 				return new List<MessageAccount>();
 			}
-			return new List<MessageAccount>
-			{
-				new MessageCryptoAccount
-				{
-					AccountId = client.User,
-					AccountName = client.User,
-					AssetId = 낣.HyperliquidConstants.QuoteAsset,
-					Balance = state.MarginSummary?.AccountValue ?? 0d
-				}
-			};
+			return new List<MessageAccount> { ToAccount(state) };
 		}
 
-		public override IList<MessageOpenPosition> GetPositions(CancellationToken token)
+		private MessageCryptoAccount ToAccount(HyperliquidClearinghouseState state) => new()
 		{
-			var state = client.GetAccountState(token, out _);
-			return (state?.AssetPositions ?? Array.Empty<HyperliquidAssetPosition>())
+			AccountId = client.User,
+			AccountName = client.User,
+			AssetId = 낣.HyperliquidConstants.QuoteAsset,
+			Balance = state.MarginSummary?.AccountValue ?? 0d
+		};
+
+		public override IList<MessageOpenPosition> GetPositions(CancellationToken token)
+			=> ToPositions(client.GetAccountState(token, out _)).OfType<MessageOpenPosition>().ToList();
+
+		/// <summary>
+		/// The account's open positions, then the closing of those reported before (at connect or in an earlier push) that it
+		/// no longer lists.
+		/// </summary>
+		private List<Message> ToPositions(HyperliquidClearinghouseState state)
+		{
+			var open = (state?.AssetPositions ?? Array.Empty<HyperliquidAssetPosition>())
 				.Select(p => p.Position)
 				.Where(p => p != null && p.Size != 0)
 				.Select(p => new MessageOpenPosition(p.SymbolName)
@@ -208,6 +232,14 @@ namespace 냯
 					LiquidationPrice = p.LiquidationPrice
 				})
 				.ToList();
+			var messages = new List<Message>(open);
+			lock (positionIds)
+			{
+				messages.AddRange(positionIds.Except(open.Select(p => p.PositionId)).Select(id => new MessageClosePosition { PositionId = id }));
+				positionIds.Clear();
+				positionIds.UnionWith(open.Select(p => p.PositionId));
+			}
+			return messages;
 		}
 
 		/// <summary>

@@ -7,10 +7,11 @@
 // time range, asked for under the part's hidden request type (the marker "{낒낢}" with user, startTime and endTime).
 // /exchange takes signed actions ("order" with limit orders, "cancel"): the signer is recovered from the EIP-712 Agent
 // signature over the Keccak hash of the MessagePack-packed action, the nonce and a zero vault byte, and must be the
-// wallet; orders rest here until cancelled or filled (Fill). The order reply's response, data, statuses, resting, oid
+// wallet; orders rest here until cancelled or filled (Fill: a fill of a perpetual is booked into the wallet's position in
+// the coin and its account value, less the fee and with the PnL of the part it closes). The order reply's response, data, statuses, resting, oid
 // and error are the part's hidden keys, so markers ("{낓}", "{냇}", "{냐}", "{냝}", "{냜}", "{냻}").
-// The stream answers ping and subscribe/unsubscribe (trades, l2Book per coin; orderUpdates, userFills per user: the latter first sends the fills so far as a snapshot), pushes what
-// the tests publish to the subscribed sessions, and the wallet's order status changes and new fills.
+// The stream answers ping and subscribe/unsubscribe (trades, l2Book per coin; orderUpdates, userFills, clearinghouseState per user: userFills first sends the fills so far as a snapshot), pushes what
+// the tests publish to the subscribed sessions, and the wallet's order status changes, new fills and its account after a fill.
 using System.Globalization;
 using System.Text;
 using System.Text.Json.Nodes;
@@ -81,7 +82,9 @@ public class HyperliquidTestServer : LocalServer
 
     /// <summary>
     /// Fills a resting order at its limit price, in part or whole (a taker fee of 0.035%): the fill is recorded and
-    /// pushed, with the order's new status (open with the rest, or filled: it leaves).
+    /// pushed, with the order's new status (open with the rest, or filled: it leaves). A perpetual's fill is booked into
+    /// the wallet's position (the entry price averaged while it grows, kept while it shrinks, the fill's price when it
+    /// opens or turns) and into the account value (less the fee, plus the PnL of the part closed), which is pushed.
     /// </summary>
     public void Fill(long oid, double size, DateTime time)
     {
@@ -90,11 +93,19 @@ public class HyperliquidTestServer : LocalServer
             var order = orders[oid];
             double price = double.Parse((string)order["limitPx"], CultureInfo.InvariantCulture), left = double.Parse((string)order["sz"], CultureInfo.InvariantCulture) - size;
             long ms = new DateTimeOffset(time).ToUnixTimeMilliseconds();
+            string coin = (string)order["coin"];
+            bool perp = perps.Any(p => p.Name == coin);
+            int at = positions.FindIndex(p => p.Coin == coin);
+            double start = at < 0 ? 0 : positions[at].Size, entry = at < 0 ? 0 : positions[at].EntryPrice;
+            double signed = (string)order["side"] == "B" ? size : -size, end = Math.Round(start + signed, 8);
+            double closed = start * signed < 0 ? Math.Min(Math.Abs(start), size) : 0, pnl = perp ? Math.Round(closed * (price - entry) * Math.Sign(start), 6) : 0;
+            double fee = Math.Round(price * size * 0.00035, 6);
             var fill = new JsonObject
             {
-                ["coin"] = (string)order["coin"], ["px"] = N(price), ["sz"] = N(size), ["side"] = (string)order["side"], ["time"] = ms, ["startPosition"] = "0.0",
-                ["dir"] = (string)order["side"] == "B" ? "Open Long" : "Open Short", ["closedPnl"] = "0.0", ["hash"] = "0x0", ["oid"] = oid, ["crossed"] = false,
-                ["fee"] = N(Math.Round(price * size * 0.00035, 6)), ["tid"] = 900000 + fills.Count, ["feeToken"] = "USDC"
+                ["coin"] = coin, ["px"] = N(price), ["sz"] = N(size), ["side"] = (string)order["side"], ["time"] = ms, ["startPosition"] = N(perp ? start : 0),
+                ["dir"] = !perp || closed == 0 ? (signed > 0 ? "Open Long" : "Open Short") : start * end < 0 ? (start > 0 ? "Long > Short" : "Short > Long") : (start > 0 ? "Close Long" : "Close Short"),
+                ["closedPnl"] = N(pnl), ["hash"] = "0x0", ["oid"] = oid, ["crossed"] = false,
+                ["fee"] = N(fee), ["tid"] = 900000 + fills.Count, ["feeToken"] = "USDC"
             };
             fills.Add(fill);
             order["sz"] = N(Math.Round(left, 8));
@@ -102,6 +113,14 @@ public class HyperliquidTestServer : LocalServer
                 orders.Remove(oid);
             PushOrder(order, left <= 0 ? "filled" : "open", ms);
             Publish("userFills", Wallet, new JsonObject { ["user"] = Wallet, ["fills"] = new JsonArray(fill.DeepClone()) });
+            if (!perp)
+                return;
+            if (at >= 0)
+                positions.RemoveAt(at);
+            if (end != 0)
+                positions.Insert(Math.Max(at, 0), (coin, end, start * end <= 0 ? price : closed > 0 ? entry : Math.Round((start * entry + signed * price) / end, 8)));
+            AccountValue = Math.Round(AccountValue - fee + pnl, 8);
+            Publish("clearinghouseState", Wallet, new JsonObject { ["user"] = Wallet, ["clearinghouseState"] = AccountState() });
         }
     }
 
@@ -165,17 +184,7 @@ public class HyperliquidTestServer : LocalServer
             case "clearinghouseState":
                 if (!string.Equals((string)body["user"], Wallet, StringComparison.OrdinalIgnoreCase))
                     return new(422, "Failed to deserialize the JSON body into the target type");
-                return Json(new JsonObject
-                {
-                    ["marginSummary"] = new JsonObject { ["accountValue"] = N(AccountValue), ["totalMarginUsed"] = "0.0" },
-                    ["withdrawable"] = N(AccountValue),
-                    ["assetPositions"] = new JsonArray(positions.Select(p => (JsonNode)new JsonObject
-                    {
-                        ["type"] = "oneWay",
-                        ["position"] = new JsonObject { ["coin"] = p.Coin, ["szi"] = N(p.Size), ["entryPx"] = N(p.EntryPrice), ["unrealizedPnl"] = "0.0", ["liquidationPx"] = null, ["leverage"] = new JsonObject { ["type"] = "cross", ["value"] = 10 } }
-                    }).ToArray()),
-                    ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
-                });
+                return Json(AccountState());
             case "spotClearinghouseState":
                 if (!string.Equals((string)body["user"], Wallet, StringComparison.OrdinalIgnoreCase))
                     return new(422, "Failed to deserialize the JSON body into the target type");
@@ -194,6 +203,19 @@ public class HyperliquidTestServer : LocalServer
                 return new(422, "Failed to deserialize the JSON body into the target type");
         }
     }
+
+    /// <summary>The wallet's account value and positions, as the info request and the account stream give them.</summary>
+    private JsonObject AccountState() => new()
+    {
+        ["marginSummary"] = new JsonObject { ["accountValue"] = N(AccountValue), ["totalMarginUsed"] = "0.0" },
+        ["withdrawable"] = N(AccountValue),
+        ["assetPositions"] = new JsonArray(positions.Select(p => (JsonNode)new JsonObject
+        {
+            ["type"] = "oneWay",
+            ["position"] = new JsonObject { ["coin"] = p.Coin, ["szi"] = N(p.Size), ["entryPx"] = N(p.EntryPrice), ["unrealizedPnl"] = "0.0", ["liquidationPx"] = null, ["leverage"] = new JsonObject { ["type"] = "cross", ["value"] = 10 } }
+        }).ToArray()),
+        ["time"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+    };
 
     private HttpResponseData Exchange(JsonObject body)
     {

@@ -158,7 +158,8 @@ public sealed class HyperliquidVendorTests
         var connection = BehindGuardHyperliquidVendor.CreateConnection(server.RestUrl, server.StreamUrl, HyperliquidFixture.Wallet, HyperliquidFixture.SecretKey);
         var result = connection.Connect();
         Assert.True(result.Success, result.Message);
-        HyperliquidFixture.WaitFor(() => server.IsSubscribed("orderUpdates", HyperliquidFixture.Wallet.ToLowerInvariant()) && server.IsSubscribed("userFills", HyperliquidFixture.Wallet.ToLowerInvariant()), "the wallet's streams");
+        var user = HyperliquidFixture.Wallet.ToLowerInvariant();
+        HyperliquidFixture.WaitFor(() => server.IsSubscribed("orderUpdates", user) && server.IsSubscribed("userFills", user) && server.IsSubscribed("clearinghouseState", user), "the wallet's streams");
         return connection;
     }
 
@@ -202,16 +203,17 @@ public sealed class HyperliquidVendorTests
     public void TradingMode_PendingOrderAtConnect_FollowsTheExchangesStatusUpdates()
     {
         // Job: the wallet's open orders at connect, then its order status stream (a part fill, then the fill that ends it).
-        var oid = fixture.Server.AddOrder("ETH", true, 1900, 2);
-        var connection = ConnectTrading();
+        using var server = HyperliquidFixture.CreateServer();
+        var oid = server.AddOrder("ETH", true, 1900, 2);
+        var connection = ConnectTrading(server);
         try
         {
             var order = Core.Instance.GetOrderById(oid.ToString(), connection.Id);
             Assert.Equal((1900d, 2d, TimeInForce.GTC), (order.Price, order.TotalQuantity, order.TimeInForce));
 
-            fixture.Server.Fill(oid, 0.5, DateTime.UtcNow);
+            server.Fill(oid, 0.5, DateTime.UtcNow);
             HyperliquidFixture.WaitFor(() => Core.Instance.GetOrderById(oid.ToString(), connection.Id)?.FilledQuantity == 0.5, "the part fill");
-            fixture.Server.Fill(oid, 1.5, DateTime.UtcNow);
+            server.Fill(oid, 1.5, DateTime.UtcNow);
             HyperliquidFixture.WaitFor(() => Core.Instance.GetOrderById(oid.ToString(), connection.Id) == null, "the filled order to leave");
         }
         finally
@@ -226,16 +228,17 @@ public sealed class HyperliquidVendorTests
         // Job: the wallet's fills (userFills stream and the fills of a period); fault caught: the snapshot of past fills
         // sent on subscribing raised as new trades.
         var day = new DateTime(2025, 3, 5, 12, 0, 0, DateTimeKind.Utc);
-        var past = fixture.Server.AddOrder("BTC", false, 85000, 0.03);
-        fixture.Server.Fill(past, 0.03, day);
+        using var server = HyperliquidFixture.CreateServer();
+        var past = server.AddOrder("BTC", false, 85000, 0.03);
+        server.Fill(past, 0.03, day);
         var added = new List<Trade>();
         Action<Trade> onTrade = t => { lock (added) added.Add(t); };
         Core.Instance.TradeAdded += onTrade;
-        var connection = ConnectTrading();
+        var connection = ConnectTrading(server);
         try
         {
-            var live = fixture.Server.AddOrder("BTC", true, 84000, 0.02);
-            fixture.Server.Fill(live, 0.02, day.AddHours(1));
+            var live = server.AddOrder("BTC", true, 84000, 0.02);
+            server.Fill(live, 0.02, day.AddHours(1));
             HyperliquidFixture.WaitFor(() => { lock (added) return added.Any(t => t.ConnectionId == connection.Id); }, "the live fill");
             lock (added)
                 Assert.Equal(new[] { live.ToString() }, added.Where(t => t.ConnectionId == connection.Id).Select(t => t.OrderId).ToArray());
@@ -249,6 +252,34 @@ public sealed class HyperliquidVendorTests
         finally
         {
             Core.Instance.TradeAdded -= onTrade;
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
+    public void TradingMode_FillsChangeTheAccountValueAndPositionsWithoutAReconnect()
+    {
+        // Job: the wallet's account stream (clearinghouseState); fault caught: after a fill the account value and the
+        // positions stayed as read at connect. A BTC buy opens a long; an ETH buy of 1.5 at 1900 closes the short of 1.5 at
+        // 1990 (PnL 135); the fees (0.035%) are 0.294 and 0.9975.
+        using var server = HyperliquidFixture.CreateServer();
+        var btc = server.AddOrder("BTC", true, 84000, 0.01);
+        var eth = server.AddOrder("ETH", true, 1900, 1.5);
+        var connection = ConnectTrading(server);
+        try
+        {
+            Assert.Equal(2500d, connection.BusinessObjects.Accounts.Single().Balance);
+            Assert.NotNull(Core.Instance.GetPositionById("ETH", connection.Id));
+
+            server.Fill(btc, 0.01, DateTime.UtcNow);
+            server.Fill(eth, 1.5, DateTime.UtcNow);
+            HyperliquidFixture.WaitFor(() => Core.Instance.GetPositionById("ETH", connection.Id) == null && Core.Instance.GetPositionById("BTC", connection.Id) != null
+                && Math.Abs(connection.BusinessObjects.Accounts.Single().Balance - 2633.7085) < 1e-6, "the account and positions after the fills");
+            var position = Core.Instance.GetPositionById("BTC", connection.Id);
+            Assert.Equal((Side.Buy, 0.01, 84000d), (position.Side, position.Quantity, position.OpenPrice));
+        }
+        finally
+        {
             connection.Disconnect();
         }
     }
