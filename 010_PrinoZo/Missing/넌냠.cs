@@ -2,6 +2,7 @@ using PrinoZo;
 using PrinoZo.Misc;
 using PrinoZo.OrderTypes;
 using SoldeZa.API;
+using SoldeZa.API.Models;
 using SoldeZa.API.Models.Authorization;
 using SoldeZa.API.Models.Trading;
 using TradingPlatform.BusinessLayer;
@@ -17,6 +18,8 @@ namespace 넌;
 internal class 넌냠 : SoldeZaHistory
 {
     private string userName;
+    private readonly HashSet<long> reportedFills = new();
+    private readonly HashSet<string> closedOrders = new();
 
     public 넌냠(SoldeZaConfig config)
         : base(config)
@@ -73,8 +76,7 @@ internal class 넌냠 : SoldeZaHistory
         if (error != null)
             return TradingOperationResult.CreateError(parameters.RequestId, error.Message);
 
-        if (ToOpenOrder(order) is { } message)
-            SendMessage(message);
+        ReportOrder(order);
         return TradingOperationResult.CreateSuccess(parameters.RequestId, order.OrderId);
     }
 
@@ -86,6 +88,53 @@ internal class 넌냠 : SoldeZaHistory
 
         SendMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
         return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+    }
+
+    /// <summary>The stream's market data, and the user's order updates (orderStatus) it carries.</summary>
+    protected override void ProcessLatestPrices(SoldeZaData response)
+    {
+        base.ProcessLatestPrices(response);
+        if (response.OrderStatus != null)
+            ReportOrder(response.OrderStatus);
+    }
+
+    /// <summary>
+    /// An order as the exchange reports it (a reply or an update): each fill not reported yet as a trade, then the
+    /// open order, or once it is closed its history entry and its close (once: the reply and the update both tell).
+    /// </summary>
+    private void ReportOrder(SoldeZaOrder order)
+    {
+        if (ToOpenOrder(order) is not { } message)
+            return;
+
+        foreach (var fill in order.Fills ?? Array.Empty<SoldeZaFill>())
+        {
+            lock (reportedFills)
+                if (!reportedFills.Add(fill.SequenceNumber ?? 0))
+                    continue;
+            SendMessage(new MessageTrade(message.SymbolId)
+            {
+                TradeId = fill.SequenceNumber.ToString(),
+                AccountId = userName,
+                OrderId = order.OrderId,
+                OrderTypeId = message.OrderTypeId,
+                Side = message.Side,
+                Price = fill.Price ?? double.NaN,
+                Quantity = fill.Quantity ?? 0,
+                DateTime = (fill.Timestamp ?? 0).AsUnixMillisecondsToDateTime()
+            });
+        }
+
+        if (!order.ClosedTime.HasValue)
+        {
+            SendMessage(message);
+            return;
+        }
+        lock (reportedFills)
+            if (!closedOrders.Add(order.OrderId))
+                return;
+        SendMessage(new MessageOrderHistory(message));
+        SendMessage(new MessageCloseOrder { OrderId = order.OrderId });
     }
 
     /// <summary>The order as the terminal's open order of its symbol (null where it trades no listed symbol).</summary>

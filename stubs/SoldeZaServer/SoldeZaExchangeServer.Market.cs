@@ -10,7 +10,7 @@
 //   GET    /marketdata/{pair}/trades?from     -> tickHistory: the trades since from, oldest first.
 //   GET    /trading/orders/open               -> the user's open orders (Bearer token and X-Device-ID as for orders).
 //   DELETE /trading/orders/{orderId}          -> closes the user's open order; 404 where it has none of that id.
-// PublishTick sends a {"tick":..} message to every open stream.
+// PublishTick sends a {"tick":..} message to every open stream, after filling the open orders the new prices cross.
 using System.Collections.Concurrent;
 using System.Net.WebSockets;
 using System.Text;
@@ -24,6 +24,7 @@ namespace SoldeZaServer
     public sealed partial class SoldeZaExchangeServer
     {
         private readonly ConcurrentDictionary<WebSocket, SemaphoreSlim> streams = new ConcurrentDictionary<WebSocket, SemaphoreSlim>();
+        private readonly ConcurrentDictionary<WebSocket, string> streamOwners = new ConcurrentDictionary<WebSocket, string>();
         private readonly List<JObject> assets = new List<JObject>();
         private readonly List<string> pairs = new List<string>();
         private readonly List<JObject> trades = new List<JObject>();
@@ -46,8 +47,8 @@ namespace SoldeZaServer
                 pairs.Add(pair);
         }
 
-        /// <summary>A trade of the pair at that time.</summary>
-        public void AddTrade(string pair, double price, double quantity, DateTime time)
+        /// <summary>A trade of the pair at that time; returns its sequence number.</summary>
+        public long AddTrade(string pair, double price, double quantity, DateTime time)
         {
             lock (trades)
             {
@@ -59,6 +60,7 @@ namespace SoldeZaServer
                     ["qty"] = quantity,
                     ["seqNumber"] = ++nextSequence
                 });
+                return nextSequence;
             }
         }
 
@@ -66,10 +68,62 @@ namespace SoldeZaServer
         public int PublishTick(string pair, double bid, double ask)
         {
             publishedQuotes[pair] = (bid, ask);
-            var text = new JObject { ["tick"] = LatestTick(pair) }.ToString(Formatting.None);
+            JObject[] open;
+            lock (orders)
+                open = orders.Where(o => o["closedTime"] == null).ToArray();
+            foreach (var order in open)
+                TryFill(order);
+            return Send(new JObject { ["tick"] = LatestTick(pair) }, null);
+        }
+
+        /// <summary>
+        /// Fills the open order against its pair's quotes where it is a market order or its limit price crosses them
+        /// (a buy at the ask, a sell at the bid), as one fill of its whole quantity: the trade is the pair's, and the
+        /// closed order goes to its owner's streams.
+        /// </summary>
+        private void TryFill(JObject order)
+        {
+            var buying = (string)order["buyingCurrency"];
+            var selling = (string)order["sellingCurrency"];
+            bool isBuy;
+            lock (pairs)
+                isBuy = pairs.Contains(buying + selling);
+            var pair = isBuy ? buying + selling : selling + buying;
+            var quote = LatestTick(pair)[isBuy ? "ask" : "bid"];
+            if (quote == null)
+                return;
+            var price = (double)quote;
+            var buyingQty = (double)order["buyingQty"];
+            var sellingQty = (double)order["sellingQty"];
+            var quantity = isBuy ? buyingQty : sellingQty;
+            if ((string)order["type"] != "market" && (isBuy ? sellingQty / buyingQty < price : buyingQty / sellingQty > price))
+                return;
+
+            var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+            lock (orders)
+            {
+                if (order["closedTime"] != null)
+                    return;
+                order["boughtQty"] = isBuy ? quantity : quantity * price;
+                order["soldQty"] = isBuy ? quantity * price : quantity;
+                order["closedQty"] = quantity;
+                order["closedTime"] = now;
+            }
+            var sequence = AddTrade(pair, price, quantity, DateTimeOffset.FromUnixTimeMilliseconds(now).UtcDateTime);
+            lock (orders)
+                ((JArray)order["fills"]).Add(new JObject { ["seqNumber"] = sequence, ["timestamp"] = now, ["qty"] = quantity, ["price"] = price, ["side"] = isBuy ? "buy" : "sell" });
+            Send(new JObject { ["orderStatus"] = WithoutOwner(order) }, (string)order["owner"]);
+        }
+
+        /// <summary>Sends the message to every open stream, or to the user's streams only; returns how many got it.</summary>
+        private int Send(JObject message, string user)
+        {
+            var text = message.ToString(Formatting.None);
             var sent = 0;
             foreach (var (socket, gate) in streams.ToArray())
             {
+                if (user != null && (!streamOwners.TryGetValue(socket, out var owner) || owner != user))
+                    continue;
                 gate.Wait();
                 try
                 {

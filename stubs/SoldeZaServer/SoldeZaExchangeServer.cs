@@ -4,7 +4,13 @@
 //                                                          logins must give the same password. The token is tied
 //                                                          to the X-Device-ID header sent with the login.
 //   POST /open/trading/orders  (Authorization: Bearer <token>, same X-Device-ID) {type,buyingCurrency,...}
-//                                                       -> the order as booked (orderId, platform, no fills yet).
+//                                                       -> the order as booked. A market order, and a limit order
+//                                                          that crosses, fills at once against the pair's quotes
+//                                                          (a buy at the ask, a sell at the bid): its bought/sold
+//                                                          quantities and fills are set and it is closed; a resting
+//                                                          limit order fills when a published tick crosses it. Each
+//                                                          fill is a trade of the pair, and the filled order goes to
+//                                                          its owner's streams as {"orderStatus":{..}}.
 //   GET  /open/ws?[token=<deviceId>:<jwt>&]pairs=A,B    -> WebSocket; one {"tick":{..}} message per pair, whose bid
 //                                                          and ask are the best prices of the open orders booked.
 // SoldeZaExchangeServer.Market.cs adds the assets, market data, open orders and cancels 010's vendor calls.
@@ -133,6 +139,7 @@ namespace SoldeZaServer
                 order["userData"] = userData.DeepClone();
             lock (orders)
                 orders.Add(order);
+            TryFill(order);
 
             var reply = (JObject)order.DeepClone();
             reply.Remove("owner");
@@ -161,6 +168,8 @@ namespace SoldeZaServer
 
             var pairs = context.Request.Query["pairs"].ToString().Split(',', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
             using var socket = await context.WebSockets.AcceptWebSocketAsync();
+            if (!string.IsNullOrEmpty(token))
+                streamOwners[socket] = sessions[token.Substring(token.LastIndexOf(':') + 1)].Username;
             streams[socket] = new SemaphoreSlim(1, 1);
             foreach (var pair in pairs)
             {
@@ -187,6 +196,7 @@ namespace SoldeZaServer
             {
             }
             streams.TryRemove(socket, out _);
+            streamOwners.TryRemove(socket, out _);
         }
 
         /// <summary>

@@ -104,4 +104,40 @@ public sealed class SoldeZaVendorTests
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
         Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 60000));
     }
+    [Fact]
+    public void MarketOrder_FillsAtTheAsk_GivingItsTradeAndOrderHistory()
+    {
+        var account = Assert.Single(fixture.Connection.BusinessObjects.Accounts);
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("BTCEUR");
+        var trades = new List<Trade>();
+        var history = new List<OrderHistory>();
+        Action<Trade> onTrade = t => { lock (trades) trades.Add(t); };
+        Action<OrderHistory> onHistory = h => { lock (history) history.Add(h); };
+        QuoteHandler onQuote = (_, _) => { };
+        Core.Instance.TradeAdded += onTrade;
+        Core.Instance.OrdersHistoryAdded += onHistory;
+        symbol.NewQuote += onQuote;
+        try
+        {
+            // a market buy is sent at the ask, which comes with the symbol's quotes
+            Assert.True(SpinWait.SpinUntil(() => symbol.Ask == 41010, 60000));
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 0.1, TimeInForce = TimeInForce.GTC
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+
+            Assert.True(SpinWait.SpinUntil(() => { lock (trades) lock (history) return trades.Any(t => t.OrderId == placed.OrderId) && history.Any(h => h.Id == placed.OrderId); }, 60000));
+            var trade = trades.Single(t => t.OrderId == placed.OrderId);
+            Assert.Equal((Side.Buy, 41010d, 0.1), (trade.Side, trade.Price, trade.Quantity));
+            Assert.Equal(OrderStatus.Filled, history.Single(h => h.Id == placed.OrderId).Status);
+            Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 60000));
+        }
+        finally
+        {
+            Core.Instance.TradeAdded -= onTrade;
+            Core.Instance.OrdersHistoryAdded -= onHistory;
+            symbol.NewQuote -= onQuote;
+        }
+    }
 }
