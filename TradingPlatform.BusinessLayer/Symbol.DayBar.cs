@@ -17,8 +17,8 @@ public partial class Symbol
     /// <summary>The day's statistics; listening subscribes the symbol's quotes (day bars come with them).</summary>
     public event DayBarHandler NewDayBar
     {
-        add { this.newDayBar += value; this.Subscribe(SubscribeQuoteType.Quote); }
-        remove { this.newDayBar -= value; this.Unsubscribe(SubscribeQuoteType.Quote); }
+        add { lock (this.subscriptionLocker) this.newDayBar += value; this.Subscribe(SubscribeQuoteType.Quote); }
+        remove { lock (this.subscriptionLocker) this.newDayBar -= value; this.Unsubscribe(SubscribeQuoteType.Quote); }
     }
 
     /// <summary>Takes the day bar's values that it carries (not NaN) and raises NewDayBar.</summary>

@@ -46,26 +46,26 @@ public partial class Symbol
 
     public event QuoteHandler NewQuote
     {
-        add { this.newQuote += value; this.Subscribe(SubscribeQuoteType.Quote); }
-        remove { this.newQuote -= value; this.Unsubscribe(SubscribeQuoteType.Quote); }
+        add { lock (this.subscriptionLocker) this.newQuote += value; this.Subscribe(SubscribeQuoteType.Quote); }
+        remove { lock (this.subscriptionLocker) this.newQuote -= value; this.Unsubscribe(SubscribeQuoteType.Quote); }
     }
 
     public event LastHandler NewLast
     {
-        add { this.newLast += value; this.Subscribe(SubscribeQuoteType.Last); }
-        remove { this.newLast -= value; this.Unsubscribe(SubscribeQuoteType.Last); }
+        add { lock (this.subscriptionLocker) this.newLast += value; this.Subscribe(SubscribeQuoteType.Last); }
+        remove { lock (this.subscriptionLocker) this.newLast -= value; this.Unsubscribe(SubscribeQuoteType.Last); }
     }
 
     public event MarkHandler NewMark
     {
-        add { this.newMark += value; this.Subscribe(SubscribeQuoteType.Mark); }
-        remove { this.newMark -= value; this.Unsubscribe(SubscribeQuoteType.Mark); }
+        add { lock (this.subscriptionLocker) this.newMark += value; this.Subscribe(SubscribeQuoteType.Mark); }
+        remove { lock (this.subscriptionLocker) this.newMark -= value; this.Unsubscribe(SubscribeQuoteType.Mark); }
     }
 
     public event Level2Handler NewLevel2
     {
-        add { this.newLevel2 += value; this.Subscribe(SubscribeQuoteType.Level2); }
-        remove { this.newLevel2 -= value; this.Unsubscribe(SubscribeQuoteType.Level2); }
+        add { lock (this.subscriptionLocker) this.newLevel2 += value; this.Subscribe(SubscribeQuoteType.Level2); }
+        remove { lock (this.subscriptionLocker) this.newLevel2 -= value; this.Unsubscribe(SubscribeQuoteType.Level2); }
     }
 
     internal Symbol(MessageSymbol message, Connection connection)

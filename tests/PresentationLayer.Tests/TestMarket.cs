@@ -13,6 +13,8 @@ public class PresentationTestVendor : Vendor
     public void AddSymbol(string id) => this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.01, HistoryType = HistoryType.Last });
 
     public void PushLast(string symbolId, double price) => this.PushMessage(new Last(symbolId, price, 1, DateTime.UtcNow));
+
+    public void PushQuote(string symbolId, double bid, double ask) => this.PushMessage(new Quote(symbolId, bid, 1, ask, 1, DateTime.UtcNow));
 }
 
 /// <summary>One connection of the test vendor for the whole run (the core is a singleton).</summary>
