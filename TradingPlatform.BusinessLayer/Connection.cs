@@ -219,7 +219,18 @@ public partial class Connection
     {
         this.LastConnectionResult = result;
         if (this.Vendor != null)
+        {
+            // a refused connect ends the vendor's own connect too, as a disconnect does
+            try
+            {
+                this.Vendor.Disconnect();
+            }
+            catch (Exception ex)
+            {
+                Core.Instance.Loggers.Log(ex, null, LoggingLevel.Error, this.Name);
+            }
             this.Vendor.NewMessage -= this.OnVendorMessage;
+        }
         this.messageProcessor?.Stop();
         this.ChangeState(ConnectionState.Failed);
         this.ChangeState(ConnectionState.Disconnected);
