@@ -138,7 +138,22 @@ public partial class Connection
     public IList<Trade> GetTrades(TradesHistoryRequestParameters parameters)
         => (this.Vendor?.GetTrades(parameters) ?? new List<MessageTrade>()).Select(m => new Trade(m, this)).ToList();
 
-    internal IList<IHistoryItem> LoadHistory(HistoryRequestParameters parameters) => this.Vendor?.LoadHistory(parameters);
+    /// <summary>The vendor's history for the request; a request without an end (ToTime default) goes to the vendor with
+    /// now as its end, and the caller's request keeps its open end.</summary>
+    internal IList<IHistoryItem> LoadHistory(HistoryRequestParameters parameters)
+    {
+        var toTime = parameters.ToTime;
+        if (toTime == default)
+            parameters.ToTime = Core.Instance.TimeUtils.DateTimeUtcNow;
+        try
+        {
+            return this.Vendor?.LoadHistory(parameters);
+        }
+        finally
+        {
+            parameters.ToTime = toTime;
+        }
+    }
 
     internal void SubscribeSymbol(Symbol symbol, SubscribeQuoteType type)
         => this.Vendor?.SubscribeSymbol(new SubscribeQuotesParameters { SymbolId = symbol.Id, SubscribeType = type });

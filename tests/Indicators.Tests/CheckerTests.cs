@@ -70,4 +70,34 @@ public class CheckerTests
         var error = Assert.Single(errors);
         Assert.Equal(ThrowingTestIndicator.MESSAGE, error.Exception.Message);
     }
+
+    [Fact]
+    public void CheckMe_OnTheEmulatorsES_RunsItsIndicatorsOverTheHistoryUpToNow()
+    {
+        Core.Instance.Initialize();
+        var info = EmulatorVendor.EmulatorVendor.GetVendorMetaData().GetDefaultConnections()[0];
+        info.Name = "Emulator " + Guid.NewGuid().ToString("N");
+        var connection = Core.Instance.Connections.CreateConnection(info);
+        try
+        {
+            var result = connection.Connect();
+            Assert.True(result.Success, result.Message);
+            var es = connection.BusinessObjects.GetSymbol("ES");
+            // no end given: the bars up to now
+            var history = es.GetHistory(Period.MIN1, Core.Instance.TimeUtils.DateTimeUtcNow.AddDays(-3));
+            Assert.True(history.Count > 1000, $"{history.Count} bars");
+
+            int updates = CountingTestIndicator.Updates;
+            var checkMe = Core.Instance.Indicators.CreateIndicator(Core.Instance.Indicators.All.Single(i => i.Name == "Check me"));
+            history.AddIndicator(checkMe);
+
+            // Check me asks for 3 days and 1 day with no end: its counting indicators run over both histories' bars
+            Assert.True(CountingTestIndicator.Updates - updates >= history.Count, $"{CountingTestIndicator.Updates - updates} updates");
+            history.RemoveIndicator(checkMe);
+        }
+        finally
+        {
+            Core.Instance.Connections.RemoveConnection(connection);
+        }
+    }
 }
