@@ -5,7 +5,8 @@ namespace WooXVendor
     /// <summary>
     /// The market connector's hidden string table (paths, parameter names, topics, log texts). Its data is not in the
     /// repository: each accessor returns a marker of its own name, decoded nowhere. The trade, ticker and order book
-    /// topics are joined to the stream adapter's topic constants that parse those messages (Constants.S38, S41, S34).
+    /// topics are joined to the stream adapter's topic constants that parse those messages (Constants.S38, S41, S34), the quote
+    /// topic to the part's readable best-bid-offer topic (WebSocketTopics.Bbo), which the adapter parses into a WooXQuote.
     /// </summary>
     internal static partial class StringTable
     {
@@ -25,7 +26,7 @@ namespace WooXVendor
         internal static string MarketTradesPath() => "{MarketTradesPath}";
         internal static string TradeHistoryPath() => "{TradeHistoryPath}";
         internal static string FuturesPath() => "{FuturesPath}";
-        internal static string QuoteTopic() => "{QuoteTopic}";
+        internal static string QuoteTopic() => WebSocketTopics.Bbo;
         internal static string MarkPriceTopic() => "{MarkPriceTopic}";
         internal static string OpenInterestTopic() => "{OpenInterestTopic}";
         internal static string FundingRateTopic() => "{FundingRateTopic}";

@@ -4,8 +4,9 @@
 // the server is given them (WooXProtocol) and speaks whatever they are. REST answers are {"success":true,"data":...};
 // the history answers are pages ({"rows":[...],"meta":{"total","records_per_page","current_page"}}) of the held
 // trades (klines are aggregated from them per the requested type). The stream answers ping with pong, keeps each
-// session's subscribed topics, answers the order book request with the held book and pushes what the tests publish
-// (trades, tickers, book updates) to the sessions subscribed to the topic.
+// session's subscribed topics, answers the order book request with the held book, pushes the held book's best bid and
+// offer (bbo) when the book is set, and pushes what the tests publish (trades, tickers, book updates) to the sessions
+// subscribed to the topic.
 using System.Globalization;
 using System.Net;
 using System.Text.Json.Nodes;
@@ -40,6 +41,7 @@ public sealed partial class WooXProtocol
     public string TradeTopic { get; init; }
     public string TickerTopic { get; init; }
     public string OrderBookTopic { get; init; }
+    public string QuoteTopic { get; init; }
 }
 
 public partial class WooXServer : LocalServer
@@ -94,11 +96,14 @@ public partial class WooXServer : LocalServer
             trades.Add((symbol, Millis(time), price, size, buy ? "BUY" : "SELL"));
     }
 
-    /// <summary>The book the order book request answers with, taken at ts.</summary>
+    /// <summary>The book the order book request answers with, taken at ts; its best bid and offer go out on the quote (bbo) topic.</summary>
     public void SetBook(string symbol, double[][] asks, double[][] bids, long ts)
     {
         lock (locker)
             books[symbol] = (asks, bids, ts);
+        var ask = asks.Where(l => l[1] > 0).MinBy(l => l[0]);
+        var bid = bids.Where(l => l[1] > 0).MaxBy(l => l[0]);
+        Publish(symbol, protocol.QuoteTopic, new JsonObject { ["symbol"] = symbol, ["ask"] = ask?[0], ["askSize"] = ask?[1], ["bid"] = bid?[0], ["bidSize"] = bid?[1] });
     }
 
     public int SubscribersOf(string symbol, string topic)

@@ -44,6 +44,7 @@ public sealed class WooXFixture : IDisposable
         TradeTopic = StringTable.TradeTopic(),
         TickerTopic = StringTable.TickerTopic(),
         OrderBookTopic = StringTable.OrderBookTopic(),
+        QuoteTopic = StringTable.QuoteTopic(),
         AccountInfoPath = StringTable.AccountInfoPath(),
         BalancesPath = StringTable.BalancesPath(),
         OrdersPath = StringTable.OrdersPath(),

@@ -124,6 +124,43 @@ public sealed class WooXTradingTests
         WooXFixture.WaitFor(() => Account.Balances.Single(b => b.AssetId == "BTC").TotalBalance == btcBefore + 0.25, "the new balance");
     }
 
+    // the symbol's bid/ask follow the exchange's best bid and offer (bbo) over the stream; a spot market buy goes out as
+    // its quantity at the ask (refused without an ask) and fills
+    [Fact]
+    public void SpotSymbolsQuotesFollowTheBbo_AndAMarketBuyFills()
+    {
+        WaitForStream();
+        var spot = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        spot.NewQuote += onQuote;
+        try
+        {
+            WooXFixture.WaitFor(() => fixture.Server.SubscribersOf(WooXFixture.Spot, WooXFixture.Protocol.QuoteTopic) > 0, "the quote subscription");
+            fixture.Server.SetBook(WooXFixture.Spot, new[] { new[] { 131.0, 2 } }, new[] { new[] { 129.0, 3 } }, 2000);
+            WooXFixture.WaitFor(() => quote?.Ask == 131, "the quote");
+            fixture.Server.SetBook(WooXFixture.Spot, new[] { new[] { 122.0, 4 }, new[] { 121.0, 1 } }, new[] { new[] { 118.0, 6 }, new[] { 119.0, 2 } }, 3000);
+            WooXFixture.WaitFor(() => quote.Ask == 121, "the next quote");
+            Assert.Equal((119d, 2d, 121d, 1d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+            Assert.Equal((119d, 121d), (spot.Bid, spot.Ask));
+
+            fixture.Server.SetPrice(WooXFixture.Spot, 121);
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = spot, Account = Account, Side = Side.Buy, OrderTypeId = Market, Quantity = 0.1, TimeInForce = TimeInForce.IOC
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+            WooXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the fill");
+            var trade = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
+            Assert.Equal((Side.Buy, 121d), (trade.Side, trade.Price));
+            Assert.Equal(0.1, trade.Quantity, 9);
+        }
+        finally
+        {
+            spot.NewQuote -= onQuote;
+        }
+    }
+
     [Fact]
     public void MarketOrderOnPerpetual_OpensPosition_ThenClosed()
     {

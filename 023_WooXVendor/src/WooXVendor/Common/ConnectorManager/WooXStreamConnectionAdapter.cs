@@ -249,6 +249,11 @@ public class WooXStreamConnectionAdapter : IStreamConnectionAdapter
                     message = ToResponseMessage<InstrumentResponseMessage[]>();
                     break;
                 }
+            case global::WooXVendor.Common.WebSocketTopics.Bbo:
+                {
+                    message = ToResponseMessage<Models.WooXQuote>((r) => r.timestamp = timestamp);
+                    break;
+                }
         }
 
         streamMetadata = new StreamMetadata
