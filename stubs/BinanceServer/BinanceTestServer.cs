@@ -2,7 +2,8 @@
 // WebSocket servers (combined market streams at /stream, the user-data WebSocket API at /ws-api/v3) for tests. Listens on 127.0.0.1 on a free
 // port only. Signed calls are checked like the exchange checks them: API key header, HMAC-SHA256 of the
 // query before "&signature=", timestamp inside recvWindow. Each reply carries the used request weight of
-// the current minute (x-mbx-used-weight-1m).
+// the current minute (x-mbx-used-weight-1m). A spot order placed or cancelled over REST is pushed to the account's spot
+// user-data subscriptions as the exchange pushes it (its fill's or cancel's executionReport, outboundAccountPosition).
 using System.Collections.Concurrent;
 using System.Net;
 using System.Net.WebSockets;
@@ -86,8 +87,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         Rest("GET", "/api/v3/ticker/price", 4, _ => new JsonArray(Market.Symbols.Values.Select(s => (JsonNode)new JsonObject { ["symbol"] = s.Symbol, ["price"] = D(s.Mid) }).ToArray()));
 
         // ---- spot trading (signed) ----
-        Rest("POST", "/api/v3/order", 1, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.NewOrder(a, "spot", p, Now, false))));
-        Rest("DELETE", "/api/v3/order", 1, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.CancelOrder(a, "spot", p, Now, false))));
+        Rest("POST", "/api/v3/order", 1, ctx => Signed(ctx, (a, p) => SpotOrder(PushSpotUserData(a, Trading.NewOrder(a, "spot", p, Now, false)))));
+        Rest("DELETE", "/api/v3/order", 1, ctx => Signed(ctx, (a, p) => SpotOrder(PushSpotUserData(a, Trading.CancelOrder(a, "spot", p, Now, false)))));
         Rest("GET", "/api/v3/account", 20, ctx => Signed(ctx, (a, _) => SpotAccount(a)));
         Rest("GET", "/api/v3/openOrders", 6, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "spot", false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)SpotOrder(o)).ToArray())));
         Rest("GET", "/api/v3/order", 4, ctx => Signed(ctx, (a, p) => SpotOrder(Trading.QueryOrder(a, "spot", p))));
@@ -357,6 +358,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
     {
         public HashSet<string> Streams { get; } = new(StringComparer.Ordinal);
         public Account Account { get; set; }
+        /// <summary>Whose user data the session subscribed: the spot account's (by signature) or the margin account's (by listen token).</summary>
+        public string UserDataMarket { get; set; }
         /// <summary>The session's socket and the lock its sends take (replies and pushed events share it).</summary>
         public WebSocket Socket { get; set; }
         public SemaphoreSlim SendLock { get; } = new(1, 1);
@@ -571,6 +574,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
                     yield break;
                 }
                 session.Account = account;
+                session.UserDataMarket = "spot";
                 yield return new JsonObject { ["id"] = id, ["status"] = 200, ["result"] = new JsonObject { ["subscriptionId"] = 0 } };
                 foreach (var order in Trading.OpenOrders(account, "spot", false, null))
                     yield return new JsonObject { ["subscriptionId"] = 0, ["event"] = ExecutionReport(order) };
@@ -584,12 +588,14 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
                     yield break;
                 }
                 session.Account = owner;
+                session.UserDataMarket = MarginMarket;
                 yield return new JsonObject { ["id"] = id, ["status"] = 200, ["result"] = new JsonObject { ["subscriptionId"] = 0 } };
                 break;
 
             case "userDataStream.unsubscribe.listenToken":
             case "userDataStream.unsubscribe.signature":
                 session.Account = null;
+                session.UserDataMarket = null;
                 yield return new JsonObject { ["id"] = id, ["status"] = 200, ["result"] = new JsonObject() };
                 break;
 
@@ -599,12 +605,61 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         }
     }
 
-    private JsonObject ExecutionReport(ServerOrder o) => new()
+    /// <summary>An order's executionReport: of its acceptance (NEW), its fill (TRADE: the whole order, at its average price,
+    /// its commission 0 as the trades list has it) or its cancel (CANCELED).</summary>
+    private JsonObject ExecutionReport(ServerOrder o, string execution = "NEW")
     {
-        ["e"] = "executionReport", ["E"] = Now, ["s"] = o.Symbol, ["c"] = o.ClientOrderId, ["S"] = o.Side, ["o"] = o.Type,
-        ["f"] = o.TimeInForce, ["q"] = D(o.Quantity), ["p"] = D(o.Price), ["P"] = D(o.StopPrice), ["F"] = "0", ["g"] = -1,
-        ["C"] = "", ["x"] = "NEW", ["X"] = o.Status, ["r"] = "NONE", ["i"] = o.OrderId, ["l"] = "0", ["z"] = D(o.ExecutedQuantity),
-        ["L"] = "0", ["n"] = "0", ["N"] = null, ["T"] = o.UpdateTime, ["t"] = -1, ["w"] = true, ["m"] = false, ["O"] = o.Time,
-        ["Z"] = D(o.QuoteQuantity), ["Y"] = "0", ["Q"] = "0",
-    };
+        var trade = execution == "TRADE";
+        var price = o.ExecutedQuantity == 0 ? 0 : o.QuoteQuantity / o.ExecutedQuantity;
+        return new()
+        {
+            ["e"] = "executionReport", ["E"] = Now, ["s"] = o.Symbol, ["c"] = o.ClientOrderId, ["S"] = o.Side, ["o"] = o.Type,
+            ["f"] = o.TimeInForce, ["q"] = D(o.Quantity), ["p"] = D(o.Price), ["P"] = D(o.StopPrice), ["F"] = "0", ["g"] = -1,
+            ["C"] = "", ["x"] = execution, ["X"] = execution == "NEW" ? "NEW" : o.Status, ["r"] = "NONE", ["i"] = o.OrderId,
+            ["l"] = trade ? D(o.ExecutedQuantity) : "0", ["z"] = execution == "NEW" ? "0" : D(o.ExecutedQuantity),
+            ["L"] = trade ? D(price) : "0", ["n"] = "0", ["N"] = trade ? Trading.GetSymbol(o.Symbol).QuoteAsset : null, ["T"] = o.UpdateTime,
+            ["t"] = trade ? o.OrderId : -1, ["w"] = o.Status == "NEW", ["m"] = false, ["O"] = o.Time,
+            ["Z"] = execution == "NEW" ? "0" : D(o.QuoteQuantity), ["Y"] = trade ? D(o.QuoteQuantity) : "0", ["Q"] = "0",
+        };
+    }
+
+    /// <summary>
+    /// What the exchange pushes to the account's spot user-data subscriptions when an order is placed or cancelled: its
+    /// executionReport (TRADE where it filled at once, CANCELED where it was cancelled), then outboundAccountPosition, the
+    /// balances of the assets it moved after the change. The NEW report is left out: the part compares the stream's
+    /// statuses with hidden strings (markers here), and a report under the exchange's text marks the order as moved on, so
+    /// that the order's own placement reply (applied as new) would be dropped.
+    /// </summary>
+    private ServerOrder PushSpotUserData(Account account, ServerOrder o)
+    {
+        var s = Trading.GetSymbol(o.Symbol);
+        var events = new List<JsonNode>();
+        lock (Trading.Lock)
+        {
+            if (o.Status is "CANCELED" or "FILLED")
+                events.Add(ExecutionReport(o, o.Status == "CANCELED" ? "CANCELED" : "TRADE"));
+            events.Add(new JsonObject
+            {
+                ["e"] = "outboundAccountPosition", ["E"] = Now, ["u"] = o.UpdateTime,
+                ["B"] = new JsonArray(new[] { s.BaseAsset, s.QuoteAsset }.Select(asset =>
+                {
+                    var b = account.Balances.GetValueOrDefault(asset) ?? new Balance();
+                    return (JsonNode)new JsonObject { ["a"] = asset, ["f"] = D(b.Free), ["l"] = D(b.Locked) };
+                }).ToArray()),
+            });
+        }
+        foreach (var session in wsSessions.Keys.Where(x => x.Account == account && x.UserDataMarket == "spot"))
+        {
+            try
+            {
+                foreach (var e in events)
+                    SendAsync(session, new JsonObject { ["subscriptionId"] = 0, ["event"] = e.DeepClone() }, CancellationToken.None).GetAwaiter().GetResult();
+            }
+            catch (Exception e) when (e is WebSocketException or ObjectDisposedException)
+            {
+                // the session is closing
+            }
+        }
+        return o;
+    }
 }

@@ -134,6 +134,35 @@ public sealed class SpotTradingTests
         Assert.Equal(requests, fixture.Server.Requests.Count(r => r == "DELETE /api/v3/order"));
     }
 
+    // A fill at the exchange moves the platform's balances without a reconnect: the exchange pushes the balances after it
+    // on the account's user-data stream (outboundAccountPosition), from which the vendor updates its account. On an
+    // account of its own.
+    [Fact]
+    public void A_spot_market_buy_moves_the_platforms_balances()
+    {
+        var connection = Connect("spot-buyer", "spot-buyer-secret");
+        try
+        {
+            var account = (CryptoAccount)connection.BusinessObjects.Accounts.Single();
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market,
+                Quantity = 0.01, TimeInForce = TimeInForce.IOC,
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+
+            fixture.Server.Trading.TryGetAccount("spot-buyer", out var held);
+            var usdt = (double)held.Balances["USDT"].Free;
+            Assert.True(usdt < 10000);
+            SpotFixture.WaitFor(() => account.TryGetAssetBalances("BTC", out var btc) && btc.TotalBalance == 1.01
+                && account.TryGetAssetBalances("USDT", out var quote) && quote.TotalBalance == usdt, "the balances after the fill");
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     [Fact]
     public void An_order_the_exchange_refuses_fails_with_its_message_and_symbol()
     {
