@@ -6,7 +6,9 @@
 // instrument and the wallet (a buy locks price x quantity of the quote coin, a sell the quantity of the base coin);
 // a market order fills at the last published trade price. A linear contract's fill changes its position (one-way:
 // size and average price, pushed on the position topic); its order needs the margin (price x quantity / leverage)
-// free in the settle coin.
+// free in the settle coin. A fill is pushed on the execution topic with its taker fee (the fee-rate route's rate, in the
+// coin it brings in: the base coin of a spot buy, else the quote or settle coin); a spot fill's wallet takes the fee (a
+// linear fill's wallet is not booked here, its fee nor its PnL).
 using System.Globalization;
 using System.Text.Json.Nodes;
 
@@ -26,10 +28,15 @@ public partial class BybitServer
     private readonly List<JsonObject> recentTrades = new();
     private long nextOrderId = 1000;
     private const double Leverage = 10;
+    private const double TakerFeeRate = 0.001;
     private long nextTradeId = 1;
 
     /// <summary>The user id the key belongs to (the account id the vendor shows).</summary>
     public string UserId { get; } = "31415";
+
+    /// <summary>The execType of a trade's execution, under the name the vendor compares (the exchange's "Trade"; a test gives
+    /// the marker of the vendor's hidden name for it).</summary>
+    public string TradeExecType { get; set; } = "Trade";
 
     /// <summary>Sets the wallet balance of a coin.</summary>
     public void SetBalance(string coin, double amount)
@@ -145,7 +152,7 @@ public partial class BybitServer
             {
                 var list = new JsonArray();
                 foreach (var instrument in Instruments(q["category"]))
-                    list.Add(new JsonObject { ["symbol"] = (string)instrument["symbol"], ["baseCoin"] = (string)instrument["baseCoin"], ["takerFeeRate"] = "0.001", ["makerFeeRate"] = "0.001" });
+                    list.Add(new JsonObject { ["symbol"] = (string)instrument["symbol"], ["baseCoin"] = (string)instrument["baseCoin"], ["takerFeeRate"] = Num(TakerFeeRate), ["makerFeeRate"] = "0.001" });
                 return Ok(new JsonObject { ["list"] = list });
             }
 
@@ -270,7 +277,7 @@ public partial class BybitServer
 
         string baseCoin = (string)instrument["baseCoin"], quoteCoin = (string)instrument["quoteCoin"];
         var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
-        JsonObject order, position = null;
+        JsonObject order, position = null, execution = null;
         lock (accountLock)
         {
             double price;
@@ -339,9 +346,27 @@ public partial class BybitServer
             }
             else
                 openOrders[(string)order["orderId"]] = order;
+
+            if (type == "Market")
+            {
+                var feeCoin = !linear && side == "Buy" ? baseCoin : linear ? settleCoin : quoteCoin;
+                var fee = (feeCoin == baseCoin ? baseQty : baseQty * price) * TakerFeeRate;
+                if (!linear)
+                    balances[feeCoin] = balances.GetValueOrDefault(feeCoin) - fee;
+                execution = new JsonObject
+                {
+                    ["category"] = category, ["symbol"] = symbol, ["orderId"] = (string)order["orderId"], ["orderLinkId"] = (string)order["orderLinkId"],
+                    ["side"] = side, ["orderType"] = type, ["orderPrice"] = "0", ["orderQty"] = Num(qty), ["leavesQty"] = "0",
+                    ["execId"] = Guid.NewGuid().ToString(), ["execType"] = TradeExecType, ["execPrice"] = Num(price), ["execQty"] = Num(baseQty),
+                    ["execValue"] = Num(baseQty * price), ["execFee"] = Num(fee), ["feeRate"] = Num(TakerFeeRate), ["isMaker"] = false,
+                    ["execTime"] = now.ToString()
+                };
+            }
         }
 
         PushPrivate("order", order);
+        if (execution != null)
+            PushPrivate("execution", execution);
         if (position != null)
             PushPrivate("position", position);
         else if ((string)order["orderStatus"] == "Filled")

@@ -159,6 +159,42 @@ public sealed class BybitVendorTests
         Assert.Equal(TradingOperationStatus.NotAllowed, check.Status);
     }
 
+    // job: a fill gives the platform its trade, with its fee (the exchange's taker rate, 0.001 of the fill's value). On a
+    // server and account of its own (the fill changes the wallet other tests read).
+    [Fact]
+    public void SpotMarketSell_GivesATradeWithItsFee()
+    {
+        using var server = new ExchangeServers.BybitServer(BybitFixture.ApiKey, BybitFixture.Secret);
+        BybitFixture.AddInstruments(server);
+        server.SetBalance("ETH", 1);
+        // the vendor makes a trade of an execution whose execType is its hidden name for a trade (its accessor's marker)
+        server.TradeExecType = a.k.낒냦();
+        var connection = BybitFixture.CreateConnection(server, BybitFixture.ApiKey, BybitFixture.Secret);
+        Assert.True(connection.Connect().Success);
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol("ETHUSDT_SPOT");
+            Assert.True(SpinWait.SpinUntil(() => server.SubscribersOf("execution").Length > 0, 60000));
+            server.PublishTrade("ETHUSDT", 2000, 1, "Buy");
+
+            var market = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Sell, OrderTypeId = market, Quantity = 0.5,
+                TimeInForce = TimeInForce.IOC
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+            Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), 60000), "no trade");
+            var trade = connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
+            Assert.Equal((Side.Sell, 2000d, 0.5, "USDT"), (trade.Side, trade.Price, trade.Quantity, trade.Fee.AssetID));
+            Assert.Equal(1, trade.Fee.Value, 9);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     [Fact]
     public void LinearMarketOrder_OpensPosition_ThenClosed()
     {
