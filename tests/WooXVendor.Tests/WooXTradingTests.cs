@@ -125,12 +125,14 @@ public sealed class WooXTradingTests
     }
 
     // the symbol's bid/ask follow the exchange's best bid and offer (bbo) over the stream; a spot market buy goes out as
-    // its quantity at the ask (refused without an ask) and fills
+    // its quantity at the ask (refused without an ask) and fills. On a connection of its own (an application id of its
+    // own, so its market stream listener is its own).
     [Fact]
     public void SpotSymbolsQuotesFollowTheBbo_AndAMarketBuyFills()
     {
-        WaitForStream();
-        var spot = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
+        var connection = fixture.CreateConnection("app-quotes", "key-1", "secret-1");
+        Assert.True(connection.Connect().Success);
+        var spot = connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
         Quote quote = null;
         QuoteHandler onQuote = (_, q) => quote = q;
         spot.NewQuote += onQuote;
@@ -145,19 +147,22 @@ public sealed class WooXTradingTests
             Assert.Equal((119d, 121d), (spot.Bid, spot.Ask));
 
             fixture.Server.SetPrice(WooXFixture.Spot, 121);
+            var from = DateTime.UtcNow.AddMinutes(-1);
             var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
             {
-                Symbol = spot, Account = Account, Side = Side.Buy, OrderTypeId = Market, Quantity = 0.1, TimeInForce = TimeInForce.IOC
+                Symbol = spot, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = Market, Quantity = 0.1,
+                TimeInForce = TimeInForce.IOC
             });
             Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
-            WooXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the fill");
-            var trade = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
+            var trades = Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1) }, connection.Id);
+            var trade = Assert.Single(trades, t => t.OrderId == placed.OrderId);
             Assert.Equal((Side.Buy, 121d), (trade.Side, trade.Price));
             Assert.Equal(0.1, trade.Quantity, 9);
         }
         finally
         {
             spot.NewQuote -= onQuote;
+            connection.Disconnect();
         }
     }
 
