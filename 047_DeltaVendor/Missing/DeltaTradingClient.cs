@@ -15,7 +15,7 @@ namespace DeltaVendor.WebServer;
 /// <summary>
 /// The keyed connection (the part's 냎.냎납, not in the repository): the public client plus the user's account over
 /// signed REST requests (DeltaPrivateRequestBuilder: api-key, timestamp and signature headers) and the private
-/// stream, signed in with the same key (DeltaAuthRequest), whose order and position updates it raises.
+/// stream, signed in with the same key (DeltaAuthRequest), whose order, position and margin (balance) updates it raises.
 /// </summary>
 internal class DeltaTradingClient : DeltaMarketClient
 {
@@ -29,6 +29,7 @@ internal class DeltaTradingClient : DeltaMarketClient
 
     internal event Action<DeltaOrder> OrderReceived;
     internal event Action<DeltaPosition> PositionReceived;
+    internal event Action<API.Common.WalletBalance> BalanceReceived;
 
     public DeltaTradingClient(VendorConnectionInfo connectionInfo)
         : base(connectionInfo)
@@ -38,7 +39,7 @@ internal class DeltaTradingClient : DeltaMarketClient
         this.privateListener = new DeltaStreamListener(connectionInfo.ConnectionName + DeltaApiEndpoints.Live, connectionInfo.Ws + "|" + connectionInfo.ApiKey);
     }
 
-    /// <summary>Opens the public stream, checks the key on the account's profile, then signs in on the private stream and follows orders and positions.</summary>
+    /// <summary>Opens the public stream, checks the key on the account's profile, then signs in on the private stream and follows orders, positions and margins.</summary>
     internal override bool Connect(CancellationToken cancellationToken, out string error)
     {
         if (!base.Connect(cancellationToken, out error))
@@ -77,12 +78,13 @@ internal class DeltaTradingClient : DeltaMarketClient
             return this.IsConnected = false;
         }
 
-        // The connection counts as made once the account's order and position streams are followed.
+        // The connection counts as made once the account's order, position and margin streams are followed.
         using var subscribed = new ManualResetEventSlim(false);
         this.privateStreamManager.Subscribe(this.privateListener, new[]
         {
             new StreamMetadata { Name = Delta.API.Channels.Orders, Topic = this.info.ApiKey },
-            new StreamMetadata { Name = Delta.API.Channels.Positions, Topic = this.info.ApiKey }
+            new StreamMetadata { Name = Delta.API.Channels.Positions, Topic = this.info.ApiKey },
+            new StreamMetadata { Name = Delta.API.Channels.Margins, Topic = this.info.ApiKey }
         }, () => subscribed.Set());
         try
         {
@@ -116,6 +118,9 @@ internal class DeltaTradingClient : DeltaMarketClient
                 break;
             case DeltaPosition position:
                 this.PositionReceived?.Invoke(position);
+                break;
+            case API.Common.WalletBalance balance:
+                this.BalanceReceived?.Invoke(balance);
                 break;
         }
     }

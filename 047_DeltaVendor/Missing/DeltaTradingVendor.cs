@@ -8,12 +8,14 @@ namespace 냶;
 /// <summary>
 /// The keyed inner vendor (the part's 냶.냶낞, not in the repository): the market-data vendor plus the user's
 /// account: its balances, working orders and positions, order placing, changing and cancelling, and closing a
-/// position, over DeltaTradingClient. Order and position updates of the private stream become messages.
+/// position, over DeltaTradingClient. Order, position and margin (balance) updates of the private stream become
+/// messages; an order that fills brings its fills as trades.
 /// </summary>
 internal class DeltaTradingVendor : DeltaMarketDataVendor
 {
     private readonly DeltaTradingClient client;
     private string accountId;
+    private readonly HashSet<string> tradeIds = new();
 
     public DeltaTradingVendor(DeltaTradingClient client)
         : base(client)
@@ -25,6 +27,7 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
     {
         this.client.OrderReceived += this.OnOrder;
         this.client.PositionReceived += this.OnPosition;
+        this.client.BalanceReceived += this.OnBalance;
         base.OnConnected(token);
     }
 
@@ -32,6 +35,7 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
     {
         this.client.OrderReceived -= this.OnOrder;
         this.client.PositionReceived -= this.OnPosition;
+        this.client.BalanceReceived -= this.OnBalance;
         base.Disconnect();
     }
 
@@ -60,15 +64,7 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
     }
 
     public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
-        => this.client.GetWalletBalances(token, out _).Select(b => new MessageCryptoAssetBalances
-        {
-            AccountId = this.accountId,
-            AssetId = b.AssetId,
-            TotalBalance = b.Balance ?? 0,
-            AvailableBalance = b.AvailableBalance ?? 0,
-            ReservedBalance = (b.OrderMargin ?? 0) + (b.PositionMargin ?? 0),
-            Equity = b.Balance ?? 0
-        }).ToList<MessageCryptoAssetBalances>();
+        => this.client.GetWalletBalances(token, out _).Select(this.ToMessage).ToList();
 
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
     {
@@ -169,25 +165,50 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
     }
 
     public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
-        => this.client.GetFills(parameters.From, parameters.To, parameters.CancellationToken, out _).Select(fill => new MessageTrade
-        {
-            TradeId = fill.TradeId,
-            SymbolId = fill.ProductId,
-            AccountId = this.accountId,
-            OrderId = fill.OrderId,
-            Side = fill.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
-            Price = fill.Price ?? double.NaN,
-            Quantity = fill.Size ?? 0,
-            DateTime = fill.Time,
-            Fee = fill.Commission == null ? null : new PnLItem { AssetID = fill.SettlingAssetId, Value = -fill.Commission.Value }
-        }).ToList<MessageTrade>();
+        => this.client.GetFills(parameters.From, parameters.To, parameters.CancellationToken, out _).Select(this.ToMessage).ToList();
 
+    private MessageTrade ToMessage(DeltaFill fill) => new()
+    {
+        TradeId = fill.TradeId,
+        SymbolId = fill.ProductId,
+        AccountId = this.accountId,
+        OrderId = fill.OrderId,
+        Side = fill.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
+        Price = fill.Price ?? double.NaN,
+        Quantity = fill.Size ?? 0,
+        DateTime = fill.Time,
+        Fee = fill.Commission == null ? null : new PnLItem { AssetID = fill.SettlingAssetId, Value = -fill.Commission.Value }
+    };
+
+    private MessageCryptoAssetBalances ToMessage(DeltaVendor.API.Common.WalletBalance b) => new()
+    {
+        AccountId = this.accountId,
+        AssetId = b.AssetId,
+        TotalBalance = b.Balance ?? 0,
+        AvailableBalance = b.AvailableBalance ?? 0,
+        ReservedBalance = (b.OrderMargin ?? 0) + (b.PositionMargin ?? 0),
+        Equity = b.Balance ?? 0
+    };
+
+    /// <summary>Pushes the order; once it has filled (some of) its size, its fills not pushed yet become trades.</summary>
     private void OnOrder(DeltaOrder order)
     {
         var message = this.ToMessage(order);
         if (message != null)
             this.PushMessage(message);
+        if (message == null || message.FilledQuantity <= 0)
+            return;
+
+        foreach (var fill in this.client.GetFills(order.CreateAt, DateTime.UtcNow, CancellationToken.None, out _).Where(f => (string)f.OrderId == (string)order.Id))
+        {
+            lock (this.tradeIds)
+                if (!this.tradeIds.Add(fill.TradeId))
+                    continue;
+            this.PushMessage(this.ToMessage(fill));
+        }
     }
+
+    private void OnBalance(DeltaVendor.API.Common.WalletBalance balance) => this.PushMessage(this.ToMessage(balance));
 
     private void OnPosition(DeltaPosition position)
     {

@@ -4,9 +4,11 @@
 // added to it (candles are aggregated from the held trades per the requested resolution). Private requests need the
 // api-key, timestamp and signature headers: the signature is the HMAC-SHA256 (hex) with the account's secret of
 // method + timestamp + path + ("?" + query for GET, the JSON body otherwise). Orders are kept and worked here: a
-// market order fills at the symbol's last trade price and moves the position. The stream answers ping, subscribe
-// and unsubscribe (channels with symbols), and auth (the HMAC of "GET" + timestamp + "/live"); it pushes what the
-// tests publish (trades, quotes) and the account's order and position changes to the signed-in streams.
+// market order fills at the symbol's last trade price, moves the position, books the P/L it realizes into the settling
+// asset's balance and is kept as a fill (/fills lists them by time); a working limit order holds its margin. The stream
+// answers ping, subscribe and unsubscribe (channels with symbols), and auth (the HMAC of "GET" + timestamp + "/live");
+// it pushes what the tests publish (trades, quotes) and the account's order, position and margin (balance) changes to
+// the signed-in streams.
 using System.Globalization;
 using System.Text.Json.Nodes;
 
@@ -26,6 +28,7 @@ public class DeltaServer : LocalServer
     private readonly Dictionary<long, double> balances = new();
     private readonly Dictionary<long, JsonObject> orders = new();
     private readonly Dictionary<long, (double Size, double EntryPrice)> positions = new();
+    private readonly List<(long Micros, JsonObject Fill)> fills = new();
     private long nextOrderId = 1000;
 
     public DeltaServer(string apiKey, string secretKey, long userId = 77)
@@ -146,7 +149,7 @@ public class DeltaServer : LocalServer
         if (request.Method == "GET" && path.EndsWith("/positions/margined"))
             return Ok(Positions());
         if (request.Method == "GET" && path.EndsWith("/fills"))
-            return Ok(new JsonArray(), Meta(0));
+            return Fills(query);
         if (path.EndsWith("/orders"))
         {
             return request.Method switch
@@ -258,22 +261,36 @@ public class DeltaServer : LocalServer
     private JsonArray Balances()
     {
         lock (locker)
+            return new JsonArray(balances.Keys.Select(a => (JsonNode)BalanceJson(a)).ToArray());
+    }
+
+    /// <summary>The asset's balance, what its working limit orders hold and what stays available.</summary>
+    private JsonObject BalanceJson(long assetId)
+    {
+        var balance = balances.GetValueOrDefault(assetId);
+        var orderMargin = orders.Values.Where(o => (string)o["state"] == "open" && SettlingAsset(Long(o["product_id"])) == assetId)
+            .Sum(o => Dbl(o["unfilled_size"]) * Dbl(o["limit_price"]) * ContractValue(Long(o["product_id"])));
+        return new JsonObject
         {
-            return new JsonArray(balances.Select(b =>
-            {
-                var orderMargin = orders.Values.Where(o => (string)o["state"] == "open" && SettlingAsset(Long(o["product_id"])) == b.Key)
-                    .Sum(o => Dbl(o["unfilled_size"]) * Dbl(o["limit_price"]) * ContractValue(Long(o["product_id"])));
-                return (JsonNode)new JsonObject
-                {
-                    ["asset_id"] = b.Key,
-                    ["asset_symbol"] = (string)assets[b.Key]["symbol"],
-                    ["balance"] = Num(b.Value),
-                    ["order_margin"] = Num(orderMargin),
-                    ["position_margin"] = Num(0),
-                    ["available_balance"] = Num(b.Value - orderMargin),
-                    ["user_id"] = UserId
-                };
-            }).ToArray());
+            ["asset_id"] = assetId,
+            ["asset_symbol"] = (string)assets[assetId]["symbol"],
+            ["balance"] = Num(balance),
+            ["order_margin"] = Num(orderMargin),
+            ["position_margin"] = Num(0),
+            ["available_balance"] = Num(balance - orderMargin),
+            ["user_id"] = UserId
+        };
+    }
+
+    /// <summary>The account's fills made in [start_time, end_time] (microseconds).</summary>
+    private HttpResponseData Fills(IReadOnlyDictionary<string, string> query)
+    {
+        var start = long.Parse(query.GetValueOrDefault("start_time") ?? "0", CultureInfo.InvariantCulture);
+        var end = long.Parse(query.GetValueOrDefault("end_time") ?? long.MaxValue.ToString(), CultureInfo.InvariantCulture);
+        lock (locker)
+        {
+            var found = fills.Where(f => f.Micros >= start && f.Micros <= end).Select(f => f.Fill.DeepClone()).ToArray();
+            return Ok(new JsonArray(found), Meta(found.Length));
         }
     }
 
@@ -296,6 +313,7 @@ public class DeltaServer : LocalServer
     {
         JsonObject order;
         JsonObject position = null;
+        JsonObject margin;
         lock (locker)
         {
             var productId = Long(body["product_id"]);
@@ -311,6 +329,7 @@ public class DeltaServer : LocalServer
                 return Error(400, "limit_price_required");
 
             var symbol = (string)product["symbol"];
+            var now = DateTime.UtcNow;
             order = new JsonObject
             {
                 ["id"] = nextOrderId++,
@@ -328,7 +347,7 @@ public class DeltaServer : LocalServer
                 ["client_order_id"] = Str(body["client_order_id"]),
                 ["reduce_only"] = Str(body["reduce_only"]) == "true",
                 ["state"] = "open",
-                ["created_at"] = DateTime.UtcNow.ToString("O", CultureInfo.InvariantCulture)
+                ["created_at"] = now.ToString("O", CultureInfo.InvariantCulture)
             };
 
             if (type == "market_order" && body["stop_order_type"] == null)
@@ -348,20 +367,40 @@ public class DeltaServer : LocalServer
                     : Math.Sign(newSize) == Math.Sign(oldSize) ? oldPrice : last.Value;
                 positions[productId] = (newSize, newPrice);
                 position = PositionJson(productId);
+
+                // the part of the old position it closes realizes its P/L in the settling asset
+                var closed = Math.Sign(oldSize) == -Math.Sign(signed) ? Math.Min(Math.Abs(oldSize), size) * Math.Sign(oldSize) : 0;
+                balances[SettlingAsset(productId)] = balances.GetValueOrDefault(SettlingAsset(productId)) + closed * (last.Value - oldPrice) * ContractValue(productId);
+                fills.Add((new DateTimeOffset(now).ToUnixTimeMilliseconds() * 1000, new JsonObject
+                {
+                    ["id"] = (fills.Count + 1).ToString(CultureInfo.InvariantCulture),
+                    ["order_id"] = order["id"]!.DeepClone(),
+                    ["product_id"] = productId,
+                    ["product_symbol"] = symbol,
+                    ["side"] = side,
+                    ["size"] = size,
+                    ["price"] = Num(last.Value),
+                    ["commission"] = Num(0),
+                    ["settling_asset_id"] = SettlingAsset(productId),
+                    ["created_at"] = order["created_at"]!.DeepClone()
+                }));
             }
             orders[Long(order["id"])] = order;
             order = order.DeepClone().AsObject();
+            margin = BalanceJson(SettlingAsset(productId));
         }
 
         PushPrivate("orders", order, "create");
         if (position != null)
             PushPrivate("positions", position, "update");
+        PushPrivate("margins", margin, "update");
         return Ok(order);
     }
 
     private HttpResponseData CancelOrder(JsonObject body)
     {
         JsonObject order;
+        JsonObject margin;
         lock (locker)
         {
             if (!orders.TryGetValue(Long(body["id"]), out order) || Long(order["product_id"]) != Long(body["product_id"]))
@@ -370,8 +409,10 @@ public class DeltaServer : LocalServer
                 return Error(400, "order_not_open");
             order["state"] = "cancelled";
             order = order.DeepClone().AsObject();
+            margin = BalanceJson(SettlingAsset(Long(order["product_id"])));
         }
         PushPrivate("orders", order, "update");
+        PushPrivate("margins", margin, "update");
         return Ok(order);
     }
 

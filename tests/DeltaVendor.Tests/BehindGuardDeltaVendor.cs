@@ -92,6 +92,8 @@ public sealed class BehindGuardDeltaVendor : Vendor
     public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => this.vendor.GetPositions(token);
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => this.vendor.PlaceOrder(parameters);
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => this.vendor.CancelOrder(parameters);
+    public override TradesHistoryMetadata GetTradesMetadata() => this.vendor.GetTradesMetadata();
+    public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters) => this.vendor.GetTrades(parameters);
     public override void SubscribeSymbol(SubscribeQuotesParameters parameters) => this.vendor.SubscribeSymbol(parameters);
     public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters) => this.vendor.UnSubscribeSymbol(parameters);
     public override HistoryMetadata GetHistoryMetadata(CancellationToken token) => this.vendor.GetHistoryMetadata(token);

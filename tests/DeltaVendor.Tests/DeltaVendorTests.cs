@@ -120,4 +120,46 @@ public sealed class DeltaVendorTests
         var position = Core.Instance.GetPositionById("BTCUSD", fixture.Connection.Id);
         Assert.Equal((Side.Buy, 5d, 103d), (position.Side, position.Quantity, position.OpenPrice));
     }
+
+    [Fact]
+    public void BalancesAndTradesFollowFillsWithoutReconnect_TradeHistoryListsTheFills()
+    {
+        using var server = new ExchangeServers.DeltaServer(DeltaFixture.ApiKey, DeltaFixture.Secret);
+        server.AddAsset(1, "BTC", "Bitcoin", 8);
+        server.AddAsset(3, "USD", "US Dollar", 6);
+        server.AddPerpetual(27, "BTCUSD", "Bitcoin Perpetual", 1, 3, 0.5, 0.001);
+        server.SetBalance(3, 1000);
+        server.AddTrade("BTCUSD", DateTime.UtcNow, 103, 1, true);
+        var connection = BehindGuardDeltaVendor.CreateConnection(server.RestUrl, server.StreamUrl, DeltaFixture.ApiKey, DeltaFixture.Secret);
+        Assert.True(connection.Connect().Success);
+        try
+        {
+            var account = (CryptoAccount)connection.BusinessObjects.Accounts.Single();
+            Assert.True(account.TryGetAssetBalances("3", out var usd));
+            var btc = connection.BusinessObjects.GetSymbol("27");
+            var from = DateTime.UtcNow.AddMinutes(-1);
+
+            // a working limit order: the exchange holds its margin (10 contracts of 0.001 BTC at 90 USD)
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 90, Quantity = 10, TimeInForce = TimeInForce.GTC
+            }).Status);
+            fixture.WaitFor(() => Math.Round(usd.ReservedBalance, 6) == 0.9, "the held margin");
+
+            // bought 5 at 103, sold 5 at 110: 5 x 0.001 x 7 USD realized
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5 }).Status);
+            server.AddTrade("BTCUSD", DateTime.UtcNow, 110, 1, true);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = btc, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 5 }).Status);
+            fixture.WaitFor(() => Math.Round(usd.TotalBalance, 6) == 1000.035, "the realized P/L");
+            fixture.WaitFor(() => connection.BusinessObjects.Trades.Length == 2, "the fills as trades");
+            Assert.Equal(new[] { (Side.Buy, 103d, 5d), (Side.Sell, 110d, 5d) }, connection.BusinessObjects.Trades.OrderBy(t => t.Price).Select(t => (t.Side, t.Price, t.Quantity)).ToArray());
+
+            var history = Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1) }, connection.Id);
+            Assert.Equal(new[] { 103d, 110d }, history.Select(t => t.Price).OrderBy(p => p).ToArray());
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }
