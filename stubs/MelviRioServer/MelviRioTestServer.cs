@@ -2,8 +2,12 @@
 // port: POST /api/auth/token takes the JSON login (login, password) with the client-id header and answers the token
 // and the allowed exchanges, with the trading socket address in the reply header; GET /ws upgrades to the trading
 // WebSocket, whose binary frames carry protobuf ClientRequestMsg (in) and ServerResponseMsg (out): login by token,
-// ping/pong, account list, orders and positions, order insert (accepted as submitted, with a server id) and remove,
-// cancel/flat, contracts by symbol or id. Balances and daily P/L are pushed after a successful login.
+// ping/pong, account list, orders and positions, order insert (accepted as submitted, with a server id and the
+// contract's feed symbol) and remove, cancel/flat, contracts by symbol or id. Balances and daily P/L are pushed after a
+// successful login. A market order fills at once at its contract's price (Prices, as fed): its fill report, the
+// account's position, the P/L a closing fill realizes (ticks x tick value) in the balance and the day's P/L are pushed.
+// Flat closes the account's positions of the asked contracts (all when none) that way; cancel removes its working
+// orders.
 using System.Collections.Concurrent;
 using System.Net;
 using System.Net.Sockets;
@@ -52,6 +56,9 @@ public sealed class MelviRioTestServer : IDisposable
     public List<PositionInfoMsg> Positions { get; } = new();
     public List<ContractRespMsg> Contracts { get; } = new();
     public ConcurrentDictionary<long, OrderInfoMsg> Orders { get; } = new();
+    /// <summary>The price a market order of the contract (by id) fills at.</summary>
+    public ConcurrentDictionary<long, double> Prices { get; } = new();
+    private readonly ConcurrentDictionary<long, double> dailyPl = new();
     /// <summary>The last login request body the service got.</summary>
     public JsonNode LastLogin { get; private set; }
 
@@ -165,10 +172,10 @@ public sealed class MelviRioTestServer : IDisposable
                     balances.BalanceInfoes.Add(account.Balance);
                 if (balances.BalanceInfoes.Count > 0)
                     Send(ws, balances);
-                // The day's result per account: nothing is filled on this server, so it is zero.
+                // The day's result per account: the P/L its fills realized on this server.
                 var daily = new ServerResponseMsg();
                 foreach (var account in Accounts)
-                    daily.DailyPls.Add(new DailyPlRespMsg { AccNumber = account.accountNumber });
+                    daily.DailyPls.Add(new DailyPlRespMsg { AccNumber = account.accountNumber, DailyPl = dailyPl.GetValueOrDefault(account.accountNumber), DailyNetPl = dailyPl.GetValueOrDefault(account.accountNumber) });
                 if (daily.DailyPls.Count > 0)
                     Send(ws, daily);
             }
@@ -213,6 +220,7 @@ public sealed class MelviRioTestServer : IDisposable
                 {
                     AccNumber = insert.AccNumber,
                     ContractId = insert.ContractId,
+                    FeedSymbol = Contracts.FirstOrDefault(c => c.ContractId == insert.ContractId)?.FeedSymbol,
                     OrgServerId = Interlocked.Increment(ref nextServerId),
                     SeqServerId = nextServerId,
                     SeqClientId = insert.SeqClientId,
@@ -228,13 +236,15 @@ public sealed class MelviRioTestServer : IDisposable
                     info.OrderState = OrderInfoMsg.OrderStateEnum.Error;
                     info.Reason = "Unknown account";
                 }
-                else
+                else if (insert.OrderType != OrderTypeEnum.Market)
                 {
                     Orders[info.OrgServerId] = info;
                 }
                 var reply = new ServerResponseMsg();
                 reply.OrderInfoes.Add(info);
                 Send(ws, reply);
+                if (info.OrderState == OrderInfoMsg.OrderStateEnum.Submitted && insert.OrderType == OrderTypeEnum.Market)
+                    Fill(ws, info);
             }
 
             if (order.OrderRemove != null && Orders.TryRemove(order.OrderRemove.OrgServerId, out var removed))
@@ -246,6 +256,124 @@ public sealed class MelviRioTestServer : IDisposable
                 Send(ws, reply);
             }
         }
+
+        if (request.CancelFlatReq != null)
+        {
+            var req = request.CancelFlatReq;
+            var contracts = req.ContractsIds ?? Array.Empty<long>();
+            var result = new CancelFlatRespMsg { RequestId = req.RequestId, AccNumber = req.AccNumber };
+            if (req.Action is CancelFlatReqMsg.ActionEnum.Cancel or CancelFlatReqMsg.ActionEnum.FlatCancel)
+            {
+                foreach (var order in Orders.Values.Where(o => o.AccNumber == req.AccNumber && (contracts.Length == 0 || contracts.Contains(o.ContractId))).ToList())
+                {
+                    if (!Orders.TryRemove(order.OrgServerId, out _))
+                        continue;
+                    order.OrderState = OrderInfoMsg.OrderStateEnum.Canceled;
+                    order.SeqServerId = Interlocked.Increment(ref nextServerId);
+                    var reply = new ServerResponseMsg();
+                    reply.OrderInfoes.Add(order);
+                    Send(ws, reply);
+                }
+            }
+            if (req.Action is CancelFlatReqMsg.ActionEnum.Flat or CancelFlatReqMsg.ActionEnum.FlatCancel)
+            {
+                PositionInfoMsg[] open;
+                lock (Positions)
+                    open = Positions.Where(p => p.AccNumber == req.AccNumber && p.OpenQuantity != 0 && (contracts.Length == 0 || contracts.Contains(p.ContractId))).ToArray();
+                foreach (var position in open)
+                {
+                    if (!Prices.ContainsKey(position.ContractId))
+                    {
+                        result.Errors.Add(new CancelFlatErrorDetail { ContractId = position.ContractId, Error = "No price" });
+                        continue;
+                    }
+                    // the position is flattened by a market order of its opposite quantity
+                    var info = new OrderInfoMsg
+                    {
+                        AccNumber = req.AccNumber,
+                        ContractId = position.ContractId,
+                        FeedSymbol = position.FeedSymbol,
+                        OrgServerId = Interlocked.Increment(ref nextServerId),
+                        SeqServerId = nextServerId,
+                        PendingQty = (int)-position.OpenQuantity,
+                        OrderType = OrderTypeEnum.Market,
+                        OrderState = OrderInfoMsg.OrderStateEnum.Submitted,
+                        SnapType = OrderInfoMsg.SnapTypeEnum.RealTime,
+                    };
+                    var reply = new ServerResponseMsg();
+                    reply.OrderInfoes.Add(info);
+                    Send(ws, reply);
+                    Fill(ws, info);
+                }
+            }
+            Send(ws, new ServerResponseMsg { CancelFlatMsg = result });
+        }
+    }
+
+    /// <summary>
+    /// Fills a market order at its contract's price: the order's fill, the fill reports (a close of what it reduces, an
+    /// open of what it adds), the position, and the realized P/L in the balance and the day's P/L.
+    /// </summary>
+    private void Fill(WebSocket ws, OrderInfoMsg order)
+    {
+        if (!Prices.TryGetValue(order.ContractId, out var price))
+            return;
+        var quantity = order.PendingQty;
+        var contract = Contracts.FirstOrDefault(c => c.ContractId == order.ContractId)?.contractInfo;
+        var tickWorth = contract == null || contract.TickSize == 0 ? 1 : contract.TickValue / contract.TickSize;
+        var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
+        var reply = new ServerResponseMsg();
+
+        order.FilledQty = quantity;
+        order.PendingQty = 0;
+        order.AvgPrice = price;
+        order.SeqServerId = Interlocked.Increment(ref nextServerId);
+        reply.OrderInfoes.Add(order);
+
+        PositionInfoMsg position;
+        double realized = 0;
+        lock (Positions)
+        {
+            position = Positions.FirstOrDefault(p => p.AccNumber == order.AccNumber && p.ContractId == order.ContractId);
+            if (position == null)
+                Positions.Add(position = new PositionInfoMsg { AccNumber = order.AccNumber, ContractId = order.ContractId, FeedSymbol = order.FeedSymbol, PositionId = Interlocked.Increment(ref nextServerId) });
+            var old = position.OpenQuantity;
+            var closed = Math.Sign(old) == -Math.Sign(quantity) ? Math.Sign(old) * Math.Min(Math.Abs(old), Math.Abs(quantity)) : 0;
+            var opened = quantity + closed;
+            if (closed != 0)
+            {
+                realized = closed * (price - position.OpenPrice) * tickWorth;
+                reply.FillTradeReports.Add(new FillTradeReportMsg
+                {
+                    FillType = FillTradeReportMsg.FillTradeTypeEnum.Close, AccountId = order.AccNumber, PositionId = position.PositionId, OrderId = order.OrgServerId,
+                    ContractId = order.ContractId, FeedSymbol = order.FeedSymbol, Quantity = (int)-closed, ExitUtc = now, OpenPrice = position.OpenPrice, ClosePrice = price, ConvertedGrossPL = realized
+                });
+            }
+            if (opened != 0)
+                reply.FillTradeReports.Add(new FillTradeReportMsg
+                {
+                    FillType = FillTradeReportMsg.FillTradeTypeEnum.Open, AccountId = order.AccNumber, PositionId = position.PositionId, OrderId = order.OrgServerId,
+                    ContractId = order.ContractId, FeedSymbol = order.FeedSymbol, Quantity = (int)opened, EntryUtc = now, OpenPrice = price
+                });
+            var size = old + quantity;
+            position.OpenPrice = size == 0 ? 0 : opened == 0 ? position.OpenPrice : Math.Sign(old) == Math.Sign(size) ? (old * position.OpenPrice + opened * price) / size : price;
+            position.OpenQuantity = size;
+            position.SnapType = PositionInfoMsg.SnapTypeEnum.RealTime;
+            reply.PositionInfoes.Add(position);
+        }
+
+        var balance = Accounts.FirstOrDefault(a => a.accountNumber == order.AccNumber)?.Balance;
+        if (balance != null && realized != 0)
+        {
+            balance.Balance += realized;
+            reply.BalanceInfoes.Add(balance);
+        }
+        if (realized != 0)
+        {
+            var day = dailyPl.AddOrUpdate(order.AccNumber, realized, (_, pl) => pl + realized);
+            reply.DailyPls.Add(new DailyPlRespMsg { AccNumber = order.AccNumber, DailyPl = day, DailyNetPl = day });
+        }
+        Send(ws, reply);
     }
 
     private void Send(WebSocket ws, ServerResponseMsg message)

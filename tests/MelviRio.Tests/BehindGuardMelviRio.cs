@@ -66,6 +66,7 @@ public sealed class BehindGuardMelviRio : Vendor
     public override PnL CalculatePnL(PnLRequestParameters parameters) => vendor.CalculatePnL(parameters);
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => vendor.PlaceOrder(parameters);
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => vendor.CancelOrder(parameters);
+    public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => vendor.ClosePosition(parameters);
 
     public override IList<MessageSymbol> GetSymbols(CancellationToken token) => new List<MessageSymbol>
     {

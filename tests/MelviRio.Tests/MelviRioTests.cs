@@ -200,6 +200,63 @@ public class MelviRioTests : IDisposable
         }
     }
 
+    // Job: on the stand-in a market order fills; the position, the balance (the P/L a closing fill realizes) and the
+    // trades follow without a reconnect; a working order carries its symbol.
+    [Fact]
+    public void TradingVendor_MarketOrdersFill_PositionBalanceAndTradesFollow_OrdersCarryTheirSymbol()
+    {
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var account = connection.BusinessObjects.Accounts.Single();
+            var symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL);
+            var limit = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 4400, Quantity = 1 });
+            WaitFor(() => Core.Instance.GetOrderById(limit.OrderId, connection.Id) != null);
+            Assert.Same(symbol, Core.Instance.GetOrderById(limit.OrderId, connection.Id).Symbol);
+
+            server.Prices[55] = 4500;
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 2 }).Status);
+            WaitFor(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 2));
+            var position = connection.BusinessObjects.Positions.Single();
+            Assert.Equal((Side.Buy, 4500d, symbol), (position.Side, position.OpenPrice, position.Symbol));
+
+            // sold 1 of 2 at 4501: 4 ticks of 12.5 realized
+            server.Prices[55] = 4501;
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 1 }).Status);
+            WaitFor(() => account.Balance == 50 && connection.BusinessObjects.Positions.Single().Quantity == 1);
+            WaitFor(() => connection.BusinessObjects.Trades.Length == 2);
+            Assert.Equal(50, connection.BusinessObjects.Trades.Single(t => t.Side == Side.Sell).GrossPnl.Value);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    // Job: closing a position sends the flat request; the stand-in flattens it at the contract's price.
+    [Fact]
+    public void TradingVendor_ClosePosition_FlattensIt()
+    {
+        server.Prices[55] = 4500;
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var account = connection.BusinessObjects.Accounts.Single();
+            var symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 3 }).Status);
+            WaitFor(() => connection.BusinessObjects.Positions.Length == 1);
+
+            server.Prices[55] = 4499.5;
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.ClosePosition(connection.BusinessObjects.Positions.Single()).Status);
+            WaitFor(() => connection.BusinessObjects.Positions.Length == 0);
+            WaitFor(() => account.Balance == 3 * 2 * 12.5);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     private Connection ConnectTradingVendor()
     {
         server.Contracts.Add(new ContractRespMsg { FeedSymbol = BehindGuardMelviRio.SYMBOL, ContractId = 55, contractInfo = new ContractInfoMsg { TickSize = 0.25, TickValue = 12.5 } });
