@@ -7,7 +7,8 @@
 //    POST /scan/equity/api/scanner/snapshot (the held instruments its symbol/type selectors and filters pass, with
 //    the asked datapoints' values);
 //  - the feed (TCP, stubs/DxFeed's line protocol): "AUTH\t<token>" -> "AUTH\tOK"/"AUTH\tFAIL", SUB/UNSUB of an event type
-//    and symbol, SNAPSHOT of a candle symbol's held candles; Publish* sends records to the subscribed connections.
+//    and symbol by one subscription id (a connection takes a symbol's events while any of its subscriptions holds it),
+//    SNAPSHOT of a candle symbol's held candles; Publish* sends records to the subscribed connections.
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.IO.Compression;
@@ -109,6 +110,9 @@ public sealed class DxFeedTestServer : IDisposable
 
     /// <summary>Number of feed connections subscribed to the event type for the symbol.</summary>
     public int SubscribersOf(string type, string symbol) => sessions.Keys.Count(s => s.Has(type, symbol));
+
+    /// <summary>Number of subscriptions (ids) of all feed connections that hold the event type for the symbol.</summary>
+    public int SubscriptionsOf(string type, string symbol) => sessions.Keys.Sum(s => s.Count(type, symbol));
 
     public int PublishQuote(string symbol, double bid, double bidSize, double ask, double askSize, DateTime time) =>
         Publish("Quote", symbol, $"Scope=Composite\tTime={Ms(time)}\tBidTime={Ms(time)}\tAskTime={Ms(time)}\tBidPrice={F(bid)}\tBidSize={F(bidSize)}\tAskPrice={F(ask)}\tAskSize={F(askSize)}");
@@ -378,7 +382,7 @@ public sealed class DxFeedTestServer : IDisposable
         private readonly DxFeedTestServer server;
         private readonly TcpClient client;
         private readonly StreamWriter writer;
-        private readonly HashSet<(string Type, string Symbol)> subscriptions = new();
+        private readonly HashSet<(string Id, string Type, string Symbol)> subscriptions = new();
         private bool authorized;
 
         public FeedSession(DxFeedTestServer server, TcpClient client)
@@ -391,7 +395,13 @@ public sealed class DxFeedTestServer : IDisposable
         public bool Has(string type, string symbol)
         {
             lock (subscriptions)
-                return authorized && subscriptions.Contains((type, symbol));
+                return authorized && subscriptions.Any(s => s.Type == type && s.Symbol == symbol);
+        }
+
+        public int Count(string type, string symbol)
+        {
+            lock (subscriptions)
+                return authorized ? subscriptions.Count(s => s.Type == type && s.Symbol == symbol) : 0;
         }
 
         public void Send(string line)
@@ -427,11 +437,11 @@ public sealed class DxFeedTestServer : IDisposable
                             break;
                         case "SUB":
                             lock (subscriptions)
-                                subscriptions.Add((p[2], p[3]));
+                                subscriptions.Add((p[1], p[2], p[3]));
                             break;
                         case "UNSUB":
                             lock (subscriptions)
-                                subscriptions.Remove((p[2], p[3]));
+                                subscriptions.Remove((p[1], p[2], p[3]));
                             break;
                         case "SNAPSHOT":
                             if (authorized)

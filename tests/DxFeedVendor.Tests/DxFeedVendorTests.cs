@@ -91,6 +91,28 @@ public sealed class DxFeedVendorTests
         Assert.Equal((from.AddSeconds(9), AggressorFlag.Sell), (ticks[1].TimeLeft, ticks[1].AggressorFlag));
     }
 
+    // Job: the one-shot day-bar quote subscription, released after its first quote, leaves the symbol's quotes coming.
+    [Fact]
+    public void QuotesKeepComingAfterTheOneShotDayBarQuoteIsReleased()
+    {
+        var front = fixture.Connection.BusinessObjects.GetSymbol(DxFeedFixture.Front);
+        var bids = new System.Collections.Concurrent.ConcurrentQueue<double>();
+        QuoteHandler onQuote = (_, q) => bids.Enqueue(q.Bid);
+        front.NewQuote += onQuote;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.SubscriptionsOf("Quote", DxFeedFixture.Front) == 2, "the quote and day-bar quote subscriptions");
+            fixture.Server.PublishQuote(DxFeedFixture.Front, 5000, 1, 5000.25, 1, DateTime.UtcNow);
+            fixture.WaitFor(() => fixture.Server.SubscriptionsOf("Quote", DxFeedFixture.Front) < 2, "the day-bar quote released");
+            fixture.Server.PublishQuote(DxFeedFixture.Front, 5001, 2, 5001.25, 2, DateTime.UtcNow);
+            fixture.WaitFor(() => bids.Contains(5001), "the next quote");
+        }
+        finally
+        {
+            front.NewQuote -= onQuote;
+        }
+    }
+
     [Fact]
     public void UnsubscribingKeepsTheFeedWhileAnotherKindIsTaken_ThenReleasesIt()
     {
