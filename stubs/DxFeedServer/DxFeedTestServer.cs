@@ -69,6 +69,13 @@ public sealed class DxFeedTestServer : IDisposable
     /// <summary>The last query string the profile service got.</summary>
     public string LastIpfQuery { get; private set; }
 
+    /// <summary>A token issued for this feed elsewhere (a firm's login service gives its users dxFeed tokens).</summary>
+    public void AddToken(string token)
+    {
+        lock (tokens)
+            tokens.Add(token);
+    }
+
     public void AddUser(string login, string password)
     {
         lock (users)

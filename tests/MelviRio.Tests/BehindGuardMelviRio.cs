@@ -77,3 +77,60 @@ public sealed class BehindGuardMelviRio : Vendor
         }
     };
 }
+
+/// <summary>
+/// The part's market-data side behind 070's integrity guard: MelviRio's login (낗냦, pointed at the stub by
+/// SettingsNames.AuthUrl), then what MelviRioDataVendor (MelviRio.2.cs) does with its token after that guard: the
+/// same token-path settings (the login's token, its allowed exchanges, the environment) given to 070's
+/// DxFeedRealVendor, whose messages it re-raises and to which it forwards the core's calls.
+/// </summary>
+public sealed class BehindGuardMelviRioData : Vendor
+{
+    public const string VENDOR_NAME = "MelviRio data (behind its guard)";
+
+    private global::DxFeedVendor.DxFeedRealVendor inner;
+
+    public static VendorMetaData GetVendorMetaData() => new()
+    {
+        VendorName = VENDOR_NAME,
+        GetDefaultConnections = () => new List<ConnectionInfo> { CreateDefaultConnectionInfo(typeof(BehindGuardMelviRioData).Assembly, VENDOR_NAME, VENDOR_NAME, string.Empty) },
+        GetConnectionParameters = () => new List<SettingItem> { new SettingItemString(BehindGuardMelviRio.USER, string.Empty), new SettingItemPassword(BehindGuardMelviRio.PASSWORD, new PasswordHolder(string.Empty)) }
+    };
+
+    public static Connection CreateConnection(string user, string password)
+    {
+        var info = GetVendorMetaData().GetDefaultConnections()[0];
+        info.Name = $"{VENDOR_NAME} {Guid.NewGuid():N}";
+        info.Settings = new List<SettingItem> { new SettingItemString(BehindGuardMelviRio.USER, user), new SettingItemPassword(BehindGuardMelviRio.PASSWORD, new PasswordHolder(password)) };
+        return Core.Instance.Connections.CreateConnection(info);
+    }
+
+    public override ConnectionResult Connect(ConnectRequestParameters parameters)
+    {
+        var settings = parameters.ConnectionSettings;
+        var login = new 낗.낗냦().낿(settings.GetValue<string>(new[] { BehindGuardMelviRio.USER }), settings.GetValue<string>(new[] { BehindGuardMelviRio.PASSWORD }), 낗.낗넆.Demo, parameters.CancellationToken);
+        if (!login.IsSuccess)
+            return ConnectionResult.CreateFail(login.Message);
+        var feedSettings = new List<SettingItem>
+        {
+            new SettingItemGroup(global::MelviRio.SettingsNames.ConnectionSettings, new List<SettingItem>
+            {
+                new SettingItemSelectorLocalized(CONNECTION, new SelectItem(CONNECTION_REAL, CONNECTION_REAL), new List<SelectItem>()),
+                new SettingItemString(global::MelviRio.SettingsNames.Token, login.AuthInfo.Token),
+                new SettingItemSelector(global::MelviRio.SettingsNames.AvailableExchanges, string.Empty, login.AuthInfo.Details.SelectMany(t => t.Split(';'))),
+                new SettingItemString(global::MelviRio.SettingsNames.EnvironmentNodeName, CONNECTION_DEMO)
+            })
+        };
+        inner = new global::DxFeedVendor.DxFeedRealVendor();
+        inner.NewMessage += PushMessage;
+        return inner.Connect(new ConnectRequestParameters(feedSettings));
+    }
+
+    public override void Disconnect() => inner?.Disconnect();
+    public override PingResult Ping() => inner.Ping();
+    public override IList<MessageRule> GetRules(CancellationToken token) => inner.GetRules(token);
+    public override IList<MessageSymbol> GetSymbols(CancellationToken token) => inner.GetSymbols(token);
+    public override IList<MessageExchange> GetExchanges(CancellationToken token) => inner.GetExchanges(token);
+    public override void SubscribeSymbol(SubscribeQuotesParameters parameters) => inner.SubscribeSymbol(parameters);
+    public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters) => inner.UnSubscribeSymbol(parameters);
+}

@@ -257,6 +257,40 @@ public class MelviRioTests : IDisposable
         }
     }
 
+    // Job: MelviRio's market data (070's dxFeed token path) runs through the login's own token, on the feed a setting names.
+    [Fact]
+    public void MarketData_RunsThroughTheLoginsOwnToken()
+    {
+        const string front = "/ESH25:XCME";
+        using var feed = new DxFeedServer.DxFeedTestServer();
+        feed.AddProfile(("TYPE", "FUTURE"), ("SYMBOL", front), ("DESCRIPTION", "E-mini S&P 500 Mar 2025"), ("EXCHANGES", "XCME"), ("CURRENCY", "USD"),
+            ("PRODUCT", "/ES:XCME"), ("MULTIPLIER", "50"), ("EXPIRATION", "2025-03-21"), ("MMY", "202503"), ("PRICE_INCREMENTS", "0.25"), ("TRADING_HOURS", "CME(name=CME)"));
+        feed.AddToken(server.Token);
+        global::DxFeedVendor.DxFeedRealVendor.IpfUrl = feed.IpfUrl;
+        global::DxFeedVendor.DxFeedRealVendor.TokenDemoFeed = feed.FeedAddress;
+        global::DxFeedVendor.DxFeedClient.CandledataProdUrl = feed.CandledataUrl;
+        global::DxFeedVendor.SessionsManagers.DxFeedSymbolSessionsManager.REQUEST_URI = feed.ScheduleUrl;
+        Core.Instance.Initialize();
+        var connection = BehindGuardMelviRioData.CreateConnection("trader", "secret");
+        var connected = connection.Connect();
+        Assert.True(connected.Success, connected.Message);
+        var symbol = connection.BusinessObjects.GetSymbol(front);
+        var bids = new System.Collections.Concurrent.ConcurrentQueue<double>();
+        QuoteHandler onQuote = (_, q) => bids.Enqueue(q.Bid);
+        symbol.NewQuote += onQuote;
+        try
+        {
+            WaitFor(() => feed.SubscribersOf("Quote", front) > 0);
+            feed.PublishQuote(front, 5000, 3, 5000.25, 4, DateTime.UtcNow);
+            WaitFor(() => bids.Contains(5000));
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
+            connection.Disconnect();
+        }
+    }
+
     private Connection ConnectTradingVendor()
     {
         server.Contracts.Add(new ContractRespMsg { FeedSymbol = BehindGuardMelviRio.SYMBOL, ContractId = 55, contractInfo = new ContractInfoMsg { TickSize = 0.25, TickValue = 12.5 } });

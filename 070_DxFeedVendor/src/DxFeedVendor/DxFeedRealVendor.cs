@@ -56,6 +56,10 @@ namespace DxFeedVendor
         /// <summary>The instrument-profile service the symbols are read from.</summary>
         internal static string IpfUrl = "https://tools.dxfeed.com/ipf";
 
+        /// <summary>The feeds a token login connects to: the demo one and the production one.</summary>
+        internal static string TokenDemoFeed = "rt14.ec2.dxfeed.com:7502";
+        internal static string TokenFeed = "get-prod-auther-rt.dxfeed.com:7920";
+
         public DxFeedRealVendor()
         {
             this.symbolsProvider = new DxFeedSymbolsProvider(IpfUrl, "<IPF_LOGIN>", "<IPF_PASSWORD>");
@@ -93,7 +97,7 @@ namespace DxFeedVendor
 
                 // Any environment other than the demo one connects to the production auther
                 // server.
-                var server = settings.GetVisibleValueOrDefault<string>(string.Empty, path: new string[] { "ConnectionGroup", "Enviroment" }) == Vendor.CONNECTION_DEMO ? "rt14.ec2.dxfeed.com:7502" : "get-prod-auther-rt.dxfeed.com:7920";
+                var server = settings.GetVisibleValueOrDefault<string>(string.Empty, path: new string[] { "ConnectionGroup", "Enviroment" }) == Vendor.CONNECTION_DEMO ? TokenDemoFeed : TokenFeed;
                 
                 // On the token path, the allowed subscriptions come from the selector setting and
                 // are required. On the login paths, they are read from the client once it has
