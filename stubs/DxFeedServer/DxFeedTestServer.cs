@@ -6,7 +6,8 @@
 //    the equity screener (bearer token): GET /scan/equity/api/config (its instrument category and datapoints),
 //    POST /scan/equity/api/scanner/snapshot (the held instruments its symbol/type selectors and filters pass, with
 //    the asked datapoints' values);
-//  - the feed (TCP, stubs/DxFeed's line protocol): "AUTH\t<token>" -> "AUTH\tOK"/"AUTH\tFAIL", SUB/UNSUB of an event type
+//  - the feed (TCP, stubs/DxFeed's line protocol): "AUTH\t<token>" (one the token endpoint issued or one it was given,
+//    AddToken) -> "AUTH\tOK"/"AUTH\tFAIL", SUB/UNSUB of an event type
 //    and symbol by one subscription id (a connection takes a symbol's events while any of its subscriptions holds it),
 //    SNAPSHOT of a candle symbol's held candles; Publish* sends records to the subscribed connections.
 using System.Collections.Concurrent;
