@@ -946,10 +946,13 @@ namespace DxFeedVendor
                 }
 
                 // Once nothing is left for the base symbol, its cache entry is removed, which also
-                // signals the Unsubscribe methods to drop the stream symbol.
+                // signals the Unsubscribe methods to drop the stream symbol; the quote and trade streams
+                // let it go here too, as a kind unsubscribed earlier left it on its stream.
                 if (!cache.HasSubscribers)
                 {
                     subscribersByExchangeCode.Remove(symbol.BaseSymbol);
+                    quoteSubscription?.RemoveSymbols(symbol.BaseSymbol);
+                    tradeSubscription?.RemoveSymbols(symbol.BaseSymbol);
                 }
             }
         }
