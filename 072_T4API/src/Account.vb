@@ -308,7 +308,7 @@ Public Class Account
             ' An unknown order is created only from a full OrderUpdate message. Status, fill or
             ' failure messages for an order that is not held are dropped with a warning.
             If loOrder Is Nothing Then
-                If loOrderMessage.MessageType = MessageType.OrderUpdate Then
+                If loOrderMessage.MessageType = MessageType.OrderUpdateD Then
                     loOrder = New Order(Me, loMarket, loOrderMessage)
                     Me.Orders.Add(loOrder)
                     loOrderList.Add(loOrder)
@@ -320,7 +320,7 @@ Public Class Account
                 End If
             Else
                 Select Case loOrderMessage.MessageType
-                    Case MessageType.OrderUpdate
+                    Case MessageType.OrderUpdateD
                         loOrder.ProcessOrderUpdate(loOrderMessage, loPerformanceMessage)
                     Case MessageType.OrderFailed
                         loOrder.ProcessOrderFailed(loOrderMessage, loPerformanceMessage)
