@@ -6,6 +6,16 @@ Public Class BestInternetProvider
     Private Shared moInternetProviders As List(Of InternetProvider) = New List(Of InternetProvider)
 
     ''' <summary>
+    ''' The application setting "T4ServerURL" (e.g. http://127.0.0.1:5000), when given, points the
+    ''' providers' pings at its host and every server list request at it.
+    ''' </summary>
+    Private Shared ReadOnly Property ServerURLSetting As String
+        Get
+            Return Configuration.ConfigurationManager.AppSettings("T4ServerURL")
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Runs once, before the type is first used. Each provider sends its ping as soon as it is
     ''' built, so results arrive later. An exception is logged and leaves the list holding only the
     ''' providers added before it.
@@ -13,12 +23,14 @@ Public Class BestInternetProvider
     Shared Sub New()
         Trace.WriteLine("BestInternetProvider::New")
         Try
-            Dim loIP = New InternetProvider("Internap", "isp-a.trading.example")
+            Dim lsPingHost As String = Nothing
+            If Not String.IsNullOrEmpty(ServerURLSetting) Then lsPingHost = New Uri(ServerURLSetting).Host
+            Dim loIP = New InternetProvider("Internap", If(lsPingHost, "isp-a.trading.example"))
             loIP.AddServerURL(APIServerType.Live, "https://www.trading.example")
             loIP.AddServerURL(APIServerType.Simulator, "https://admin.sim.trading.example")
             moInternetProviders.Add(loIP)
 
-            loIP = New InternetProvider("Level3", "isp-b.trading.example")
+            loIP = New InternetProvider("Level3", If(lsPingHost, "isp-b.trading.example"))
             loIP.AddServerURL(APIServerType.Live, "https://www1.trading.example")
             loIP.AddServerURL(APIServerType.Simulator, "https://sim2.trading.example")
             moInternetProviders.Add(loIP)
@@ -105,6 +117,7 @@ Public Class BestInternetProvider
 
         Public Function GetServerURL(ByVal penServerType As APIServerType) As String
             Dim lsHostURL = ""
+            If Not String.IsNullOrEmpty(ServerURLSetting) Then Return ServerURLSetting
             ' A provider without its own URL for a server type falls back to the shared defaults
             ' below.
             If (moServerURLs.TryGetValue(penServerType, lsHostURL)) Then 'If we havea specific URL for this provider
