@@ -6,12 +6,15 @@ Public Class BestInternetProvider
     Private Shared moInternetProviders As List(Of InternetProvider) = New List(Of InternetProvider)
 
     ''' <summary>
-    ''' The application setting "T4ServerURL" (e.g. http://127.0.0.1:5000), when given, points the
-    ''' providers' pings at its host and every server list request at it.
+    ''' The application setting "T4ServerURL" (e.g. http://127.0.0.1:5000), or else the environment
+    ''' variable of that name, when given, points the providers' pings at its host and every server
+    ''' list request at it.
     ''' </summary>
     Private Shared ReadOnly Property ServerURLSetting As String
         Get
-            Return Configuration.ConfigurationManager.AppSettings("T4ServerURL")
+            Dim lsURL As String = Configuration.ConfigurationManager.AppSettings("T4ServerURL")
+            If String.IsNullOrEmpty(lsURL) Then lsURL = Environment.GetEnvironmentVariable("T4ServerURL")
+            Return lsURL
         End Get
     End Property
 
