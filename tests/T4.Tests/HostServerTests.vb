@@ -41,6 +41,14 @@ Public Class HostServerTests
         Return loHost
     End Function
 
+    ''' <summary>Loads the contract's markets (as 001's LoadContracts does) and returns one of them.</summary>
+    Private Shared Function LoadMarket(poHost As Host, psMarketID As String) As Market
+        Dim loMarkets As MarketListEventArgs = Nothing
+        poHost.MarketData.GetMarkets("CME_Eq", "ES", Sub(e) loMarkets = e)
+        WaitFor(Function() loMarkets IsNot Nothing, "no market list")
+        Return loMarkets.Markets(psMarketID)
+    End Function
+
     Private Shared Sub WaitFor(poCondition As Func(Of Boolean), psWhat As String)
         Dim ldtEnd = Date.UtcNow + Deadline
         While Not poCondition()
@@ -81,6 +89,109 @@ Public Class HostServerTests
                 Assert.Equal(MarketListEventArgs.StatusType.Success, loMarkets.Status)
                 Assert.Equal({"XCME_Eq ES (M27)", "XCME_Eq ES (U27)"}, loMarkets.Markets.Select(Function(m) m.MarketID).OrderBy(Function(s) s).ToArray())
                 Assert.Equal("ES Sep27", loHost.MarketData.GetMarket("XCME_Eq ES (U27)").Description)
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SubscribedMarket_GetsDepthAndTrades()
+        Const MarketID As String = "XCME_Eq ES (M27)"
+        Using loServer = NewServer()
+            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loHost = Connect(Password, loResult)
+            Try
+                Assert.Equal(LoginResult.Success, loResult.Result)
+                Dim loMarket = LoadMarket(loHost, MarketID)
+                Dim loDepth As MarketDepth = Nothing
+                Dim loTrades As New Concurrent.ConcurrentQueue(Of MarketTrade)
+                AddHandler loMarket.MarketDepthUpdate, Sub(e) loDepth = e.Depth
+                AddHandler loMarket.MarketTrade, Sub(e) loTrades.Enqueue(e.Trade)
+                loMarket.DepthSubscribe(DepthBuffer.Aggregated, DepthLevels.All)
+
+                loServer.SetDepth(MarketID, {New DepthLevel(4500D, 7), New DepthLevel(4499.75D, 3)}, {New DepthLevel(4500.25D, 4)})
+                WaitFor(Function() loDepth IsNot Nothing AndAlso loDepth.Bids.Count = 2, "no depth")
+                Assert.Equal({4500D, 4499.75D}, {loDepth.Bids(0).Price, loDepth.Bids(1).Price})
+                Assert.Equal({7, 3}, {loDepth.Bids(0).Volume, loDepth.Bids(1).Volume})
+                Assert.Equal(4500.25D, loDepth.Offers(0).Price)
+
+                loServer.AddTrade(MarketID, Date.Now, 4500.25D, 2, BidOffer.Offer)
+                loServer.AddTrade(MarketID, Date.Now, 4500D, 1, BidOffer.Bid)
+                WaitFor(Function() loTrades.Count >= 2, "no trades")
+                Assert.Equal({4500.25D, 4500D}, loTrades.Select(Function(t) t.Price.Value).ToArray())
+                Assert.Equal({2, 1}, loTrades.Select(Function(t) t.Volume).ToArray())
+                Assert.Equal(3, loTrades.Last().TotalTradedVolume)
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MarketOrder_FillsAgainstDepth_AndGivesAPositionWithPnL()
+        Const MarketID As String = "XCME_Eq ES (M27)"
+        Using loServer = NewServer()
+            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loHost = Connect(Password, loResult)
+            Try
+                Assert.Equal(LoginResult.Success, loResult.Result)
+                Dim loMarket = LoadMarket(loHost, MarketID)
+                Dim loAccount = loHost.Accounts("ACC1")
+                Dim lbComplete As Boolean = False
+                loAccount.Subscribe(True, Sub(e) lbComplete = True)
+                WaitFor(Function() lbComplete, "the account did not complete")
+                Dim loFills As New Concurrent.ConcurrentQueue(Of Trade)
+                AddHandler loAccount.OrderTrade, Sub(e) Array.ForEach(e.Trades.ToArray(), Sub(t) loFills.Enqueue(t))
+                loMarket.DepthSubscribe(DepthBuffer.Aggregated, DepthLevels.All)
+                loServer.SetDepth(MarketID, {New DepthLevel(4500D, 5)}, {New DepthLevel(4500.25D, 5)})
+
+                ' Bought 2 at the offer, then 1 sold at the bid: a point is worth 12.5 / 0.25 = 50.
+                Dim loBuy = loHost.SubmitOrder(loAccount, loMarket, BuySell.Buy, PriceType.Market, TimeType.Normal, 2, Nothing, Nothing, "buy")
+                WaitFor(Function() loBuy.Status = OrderStatus.Finished AndAlso loAccount.Positions(loMarket).Net = 2, "the buy did not fill")
+                Assert.Equal({4500.25D}, loFills.Select(Function(t) t.Price).ToArray())
+                Assert.Equal(2, loBuy.TotalFillVolume)
+                Dim loPosition = loAccount.Positions(loMarket)
+                Assert.Equal(4500.25D, loPosition.AverageOpenPrice)
+
+                loHost.SubmitOrder(loAccount, loMarket, BuySell.Sell, PriceType.Market, TimeType.Normal, 1, Nothing, Nothing, "sell")
+                WaitFor(Function() loPosition.Net = 1 AndAlso loPosition.PL = -25D, "the sell did not fill: P&L " & loPosition.PL)
+                Assert.Equal(-12.5D, loPosition.RPL)
+                Assert.Equal(-12.5D, loPosition.UPL)
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChartData_GivesMinuteBars()
+        Const MarketID As String = "XCME_Eq ES (M27)"
+        Using loServer = NewServer()
+            Dim ldtDay As Date = Date.Today
+            Dim ldt0 As Date = ldtDay.AddHours(9)
+            loServer.AddTrade(MarketID, ldt0.AddSeconds(5), 4500D, 1, BidOffer.Bid)
+            loServer.AddTrade(MarketID, ldt0.AddSeconds(30), 4501D, 2, BidOffer.Offer)
+            loServer.AddTrade(MarketID, ldt0.AddSeconds(50), 4499.5D, 1, BidOffer.Bid)
+            loServer.AddTrade(MarketID, ldt0.AddSeconds(55), 4500.5D, 3, BidOffer.Offer)
+            loServer.AddTrade(MarketID, ldt0.AddSeconds(70), 4502D, 2, BidOffer.Offer)
+            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loHost = Connect(Password, loResult)
+            Try
+                Assert.Equal(LoginResult.Success, loResult.Result)
+                Dim loMarket = LoadMarket(loHost, MarketID)
+                Dim loRequest As IChartDataRequest = Nothing
+                loMarket.BeginRequestChartData(ldtDay, ldtDay, ChartDataType.TimeMinutes, Sub(r) loRequest = r)
+                WaitFor(Function() loRequest IsNot Nothing, "no chart data")
+                Assert.Equal(ChartDataRequestStatus.Complete, loRequest.Status)
+                Dim loBars As New List(Of String)
+                Dim loData = loRequest.Data
+                While loData.Read()
+                    If loData.Change = ChartDataChange.TimeBarClose Then
+                        loBars.Add(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:HH:mm} {1:0.##} {2:0.##} {3:0.##} {4:0.##} {5}", loData.BarStartTime, loData.OpenPrice, loData.HighPrice, loData.LowPrice, loData.ClosePrice, loData.BarVolume))
+                    End If
+                End While
+                Assert.Equal({"09:00 4500 4501 4499.5 4500.5 7", "09:01 4502 4502 4502 4502 2"}, loBars.ToArray())
             Finally
                 loHost.Dispose()
             End Try
