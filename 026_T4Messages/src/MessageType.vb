@@ -1080,10 +1080,11 @@ Public Enum MessageType
     TYPE_T4_RTD_MARKET_IDENT = RTDMarketIdent
     TYPE_T4_RTD_MARKET_SETTLEMENT = RTDMarketSettlement
     TYPE_T4_RTD_MARKET_HIGHLOW = RTDMarketHighLow
+    ' 017's names: a market's definition and price levels join 026's RTD market details and depth.
     RTDMarketData = 20100
     RTDMarketOrders = 20101
-    MarketPriceLevelUpdate = 20102
-    SecurityDefinition = 20103
+    MarketPriceLevelUpdate = RTDMarketDepth
+    SecurityDefinition = RTDMarketDetails
     SecurityMMOrders = 20104
     RTDMMMarketOrders = 20105
     RTDAccount = 20106

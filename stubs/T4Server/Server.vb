@@ -5,7 +5,9 @@
 ' user's accounts and exchanges in the login response, contracts, markets on a filter request, depth
 ' and trades of a subscribed market, account snapshots, orders (accepted and worked; filled against
 ' the fed depth, each fill a trade of the market; positions, realised P&L and balances booked from
-' the fills) and chart data written from the market's trades with 045's chart writers.
+' the fills) and chart data written from the market's trades with 045's chart writers. On request it
+' also stands in for the T4 application's RTD feed that 017's RTD server reads (StartRtdFeed): the
+' connection verified, market details, and the depth and last trade of subscribed markets.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -82,6 +84,7 @@ Namespace T4Server
             Public Offers As New List(Of DepthLevel)
             Public ReadOnly Trades As New List(Of TradeInfo)
             Public ReadOnly Subscribers As New List(Of Session)
+            Public ReadOnly RtdSubscribers As New List(Of Session)
             Public ReadOnly Property TotalVolume As Integer
                 Get
                     If Trades.Count = 0 Then Return 0
@@ -97,6 +100,7 @@ Namespace T4Server
 
         Private ReadOnly SyncRoot As New Object
         Private ReadOnly moListener As ConnectionSvr
+        Private moRtdListener As ConnectionSvr
         Private ReadOnly moWebListener As TcpListener
         Private mbStopped As Boolean
         Private ReadOnly moSessions As New List(Of Session)
@@ -136,6 +140,7 @@ Namespace T4Server
                 moSessions.Clear()
             End SyncLock
             moListener.StopListening()
+            If moRtdListener IsNot Nothing Then moRtdListener.StopListening()
             moWebListener.Stop()
             For Each loSession In loSessions
                 Try
@@ -228,6 +233,68 @@ Namespace T4Server
         End Sub
 #End Region
 
+#Region "RTD feed"
+        ''' <summary>
+        ''' Serves the RTD feed on a port of this machine (017's RTD server reads it on the fixed
+        ''' loopback ports of the T4 application, e.g. 11123).
+        ''' </summary>
+        Public Sub StartRtdFeed(piPort As Integer)
+            Dim loConfig As New Hashtable From {{"Type", "SocketConnectionSvr"}, {"HostAddress", "127.0.0.1:" & piPort}, {"Timer", "30000"}}
+            moRtdListener = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(loConfig))
+            AddHandler moRtdListener.Connection, AddressOf OnConnection
+            If Not moRtdListener.StartListening() Then Throw New InvalidOperationException("T4Server: cannot listen on port " & piPort)
+        End Sub
+
+        ''' <summary>The RTD server's fingerprint is taken as it comes: the connection is verified.</summary>
+        Private Sub ProcessRtdConnection(poSession As Session, poMessage As MsgRTDConnection)
+            Send(poSession, New MsgRTDConnection("ToT4", True, "RTD Connected to T4Server", ""))
+        End Sub
+
+        Private Sub ProcessRtdDetailsRequest(poSession As Session, poRequest As MsgRTDMarketDetailsRequest)
+            Dim loMarket As MarketInfo = Nothing
+            If Not moMarkets.TryGetValue(poRequest.MarketID, loMarket) Then Return
+            Dim loD = loMarket.Details
+            Dim loExchange = moExchanges.FirstOrDefault(Function(e) e.ExchangeID = loD.ExchangeID)
+            Dim loContract = moContracts.FirstOrDefault(Function(c) c.ExchangeID = loD.ExchangeID AndAlso c.ContractID = loD.ContractID)
+            Send(poSession, New MsgRTDMarketDetails(loD.MarketID, loD.MarketIdent, If(loExchange?.Description, ""), If(loContract?.Description, ""),
+                                                    loD.Description, loD.Description, If(loContract?.Currency, ""), Not loD.Disabled, loD.ExchangeID,
+                                                    loD.ContractID, loD.ExpiryDate, loD.LastTradingDate, loD.PointValue, loD.PriceCode, loD.OrderTypes,
+                                                    loD.ContractType, loD.StrategyType, loD.RealDecimals, loD.VTT, loD.DisplayDecimals, loD.ClearingDecimals,
+                                                    loD.MinCabPrice, loD.StrikePrice, loD.Decimals, loD.MinPriceIncrement, 0, 0, 0, 0, 0, 0, 0))
+        End Sub
+
+        Private Sub ProcessRtdDepthSubscribe(poSession As Session, poRequest As MsgRTDMarketDepthSubscribe)
+            Dim loMarket As MarketInfo = Nothing
+            If Not moMarkets.TryGetValue(poRequest.MarketID, loMarket) Then Return
+            loMarket.RtdSubscribers.Remove(poSession)
+            If poRequest.DepthBuffer <> DepthBuffer.NoSubscription Then
+                loMarket.RtdSubscribers.Add(poSession)
+                Send(poSession, BuildRtdDepth(loMarket))
+            End If
+        End Sub
+
+        Private Function BuildRtdDepth(poMarket As MarketInfo) As MsgRTDMarketDepth
+            Dim loMsg As New MsgRTDMarketDepth
+            loMsg.MarketID = poMarket.Details.MarketID
+            loMsg.Time = Date.Now
+            For Each loLevel In poMarket.Bids
+                loMsg.GetDepth().Bids.Add(New MsgRTDMarketDepth.DepthLine(New Price(loLevel.Price), loLevel.Volume, 1, ImpliedPriceType.None))
+            Next
+            For Each loLevel In poMarket.Offers
+                loMsg.GetDepth().Offers.Add(New MsgRTDMarketDepth.DepthLine(New Price(loLevel.Price), loLevel.Volume, 1, ImpliedPriceType.None))
+            Next
+            If poMarket.Trades.Count > 0 Then
+                Dim loLast = poMarket.Trades(poMarket.Trades.Count - 1)
+                loMsg.GetTrade().LastTradePrice = New Price(loLast.Price)
+                loMsg.GetTrade().LastTradeVolume = loLast.Volume
+                loMsg.GetTrade().TotalTradedVolume = loLast.TotalVolume
+                loMsg.GetTrade().Time = loLast.Time
+            End If
+            loMsg.GetMode().Mode = MarketMode.Open
+            Return loMsg
+        End Function
+#End Region
+
 #Region "Server list"
         Private Sub OnWebAccept(ar As IAsyncResult)
             Dim loClient As TcpClient = Nothing
@@ -302,6 +369,7 @@ Namespace T4Server
                 moSessions.Remove(poSession)
                 For Each loMarket In moMarkets.Values
                     loMarket.Subscribers.Remove(poSession)
+                    loMarket.RtdSubscribers.Remove(poSession)
                 Next
                 For Each loAccount In moAccounts.Values
                     loAccount.Subscribers.Remove(poSession)
@@ -322,6 +390,12 @@ Namespace T4Server
                 Try
                     If TypeOf poMessage Is MsgLogin Then
                         ProcessLogin(poSession, CType(poMessage, MsgLogin))
+                    ElseIf TypeOf poMessage Is MsgRTDConnection Then
+                        ProcessRtdConnection(poSession, CType(poMessage, MsgRTDConnection))
+                    ElseIf TypeOf poMessage Is MsgRTDMarketDetailsRequest Then
+                        ProcessRtdDetailsRequest(poSession, CType(poMessage, MsgRTDMarketDetailsRequest))
+                    ElseIf TypeOf poMessage Is MsgRTDMarketDepthSubscribe Then
+                        ProcessRtdDepthSubscribe(poSession, CType(poMessage, MsgRTDMarketDepthSubscribe))
                     ElseIf poSession.User Is Nothing Then
                         ' Nothing but a login is answered before one succeeded.
                     ElseIf TypeOf poMessage Is MsgUserSettings Then
@@ -460,6 +534,12 @@ Namespace T4Server
             For Each loSession In poMarket.Subscribers.ToList()
                 Send(loSession, loMsg)
             Next
+            If poMarket.RtdSubscribers.Count > 0 Then
+                Dim loRtd = BuildRtdDepth(poMarket)
+                For Each loSession In poMarket.RtdSubscribers.ToList()
+                    Send(loSession, loRtd)
+                Next
+            End If
         End Sub
 
         Private Sub RecordTrade(poMarket As MarketInfo, pdtTime As Date, pdecPrice As Decimal, piVolume As Integer, penAtBidOrOffer As BidOffer)
