@@ -122,10 +122,7 @@ Namespace T4Server
             loProbe.Start()
             Port = CType(loProbe.LocalEndpoint, IPEndPoint).Port
             loProbe.Stop()
-            Dim loConfig As New Hashtable From {{"Type", "SocketConnectionSvr"}, {"HostAddress", "127.0.0.1:" & Port}, {"Timer", "30000"}}
-            moListener = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(loConfig))
-            AddHandler moListener.Connection, AddressOf OnConnection
-            If Not moListener.StartListening() Then Throw New InvalidOperationException("T4Server: cannot listen on port " & Port)
+            moListener = Listen(Port)
             moWebListener = New TcpListener(IPAddress.Loopback, 0)
             moWebListener.Start()
             ServerURL = "http://127.0.0.1:" & CType(moWebListener.LocalEndpoint, IPEndPoint).Port
@@ -197,7 +194,7 @@ Namespace T4Server
             loDetails.Description = psDescription
             loDetails.MarketRef = psMarketID
             loDetails.ExpiryDate = piExpiryDate
-            loDetails.LastTradingDate = New Date(piExpiryDate \ 10000, Math.Max(1, (piExpiryDate \ 100) Mod 100), Math.Max(1, piExpiryDate Mod 100))
+            loDetails.LastTradingDate = MarketUtil.GetExpiryDate(piExpiryDate)
             loDetails.VolumeIncrement = 1
             SyncLock SyncRoot
                 Dim loContract = moContracts.FirstOrDefault(Function(c) c.ExchangeID = psExchangeID AndAlso c.ContractID = psContractID)
@@ -239,11 +236,17 @@ Namespace T4Server
         ''' loopback ports of the T4 application, e.g. 11123).
         ''' </summary>
         Public Sub StartRtdFeed(piPort As Integer)
-            Dim loConfig As New Hashtable From {{"Type", "SocketConnectionSvr"}, {"HostAddress", "127.0.0.1:" & piPort}, {"Timer", "30000"}}
-            moRtdListener = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(loConfig))
-            AddHandler moRtdListener.Connection, AddressOf OnConnection
-            If Not moRtdListener.StartListening() Then Throw New InvalidOperationException("T4Server: cannot listen on port " & piPort)
+            moRtdListener = Listen(piPort)
         End Sub
+
+        ''' <summary>068's socket server on 127.0.0.1 at the port; each connection is a session of this server.</summary>
+        Private Function Listen(piPort As Integer) As ConnectionSvr
+            Dim loConfig As New Hashtable From {{"Type", "SocketConnectionSvr"}, {"HostAddress", "127.0.0.1:" & piPort}, {"Timer", "30000"}}
+            Dim loListener = ConnectionSvr.CreateConnectionSvr(New ConnectionSvrConfiguration.ConnectionServer(loConfig))
+            AddHandler loListener.Connection, AddressOf OnConnection
+            If Not loListener.StartListening() Then Throw New InvalidOperationException("T4Server: cannot listen on port " & piPort)
+            Return loListener
+        End Function
 
         ''' <summary>The RTD server's fingerprint is taken as it comes: the connection is verified.</summary>
         Private Sub ProcessRtdConnection(poSession As Session, poMessage As MsgRTDConnection)
@@ -860,7 +863,7 @@ Namespace T4Server
             loReply.SessionEndTime = poRequest.SessionEndTime
             loReply.RequestingApplication = poRequest.RequestingApplication
             loReply.Flags = ChartDataResponseFlags.NoCache
-            If Not User.IsInRole(poSession.User.Roles, "Charting") Then
+            If InStr(poSession.User.Roles, "|Charting|", CompareMethod.Text) = 0 Then
                 loReply.Status = ChartRequestStatus.NoPermission
                 Send(poSession, loReply)
                 Return
@@ -890,13 +893,6 @@ Namespace T4Server
         End Sub
 #End Region
 
-    End Class
-
-    ''' <summary>Role check as the client makes it: a role stands between pipes.</summary>
-    Friend Class User
-        Friend Shared Function IsInRole(psRoles As String, psRole As String) As Boolean
-            Return InStr(psRoles, "|" & Trim(psRole) & "|", CompareMethod.Text) > 0
-        End Function
     End Class
 
 End Namespace
