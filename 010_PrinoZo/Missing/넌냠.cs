@@ -130,7 +130,7 @@ internal class 넌냠 : SoldeZaHistory
             SendMessage(message);
             return;
         }
-        lock (reportedFills)
+        lock (closedOrders)
             if (!closedOrders.Add(order.OrderId))
                 return;
         SendMessage(new MessageOrderHistory(message));

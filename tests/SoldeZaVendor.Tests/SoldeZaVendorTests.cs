@@ -104,6 +104,7 @@ public sealed class SoldeZaVendorTests
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
         Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 60000));
     }
+
     [Fact]
     public void MarketOrder_FillsAtTheAsk_GivingItsTradeAndOrderHistory()
     {
