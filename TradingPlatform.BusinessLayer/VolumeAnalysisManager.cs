@@ -17,8 +17,11 @@ public sealed class VolumeAnalysisManager
     internal IVolumeAnalysisLocalStorage GetStorage(Symbol symbol) => this.storages.GetOrAdd(symbol.ConnectionId ?? string.Empty, connectionId =>
     {
         var storage = LocalStorageFactory.Create<IVolumeAnalysisLocalStorage>(() => null);
-        Directory.CreateDirectory(Const.VOLUME_ANALYSIS_PATH);
-        storage?.Connect(Path.Combine(Const.VOLUME_ANALYSIS_PATH, connectionId + ".db"));
+        if (storage != null)
+        {
+            Directory.CreateDirectory(Const.VOLUME_ANALYSIS_PATH);
+            storage.Connect(Path.Combine(Const.VOLUME_ANALYSIS_PATH, connectionId + ".db"));
+        }
         return storage;
     });
 

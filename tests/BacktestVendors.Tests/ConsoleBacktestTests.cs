@@ -18,7 +18,9 @@ public sealed class ConsoleBacktestTests
         History.InitializeCore();
         var quotes = History.WriteQuotesFile((0, 100, 99.5), (1, 101, 100.5), (2, 102, 101.5));
         var resultFolder = Path.Combine(Path.GetTempPath(), "backtest-" + Guid.NewGuid().ToString("N"));
-        using var console = ConsoleProcess.StartListening(out int port);
+        // the console as the README starts it: from its own build folder, the strategy's assembly put beside it
+        var folder = ConsoleProcess.CopyOwnFolderWith(typeof(BuyOnStartStrategy).Assembly);
+        using var console = ConsoleProcess.StartListening(out int port, folder);
 
         var backtest = Core.Instance.Connections.CreateConnection(Core.Instance.Connections.CreateTechnicalConnectionInfo("BuyOnStart backtesting", "ConsoleConnectVendor", new List<SettingItem>
         {
@@ -80,63 +82,6 @@ public sealed class ConsoleBacktestTests
             File.Delete(quotes);
             if (Directory.Exists(resultFolder))
                 Directory.Delete(resultFolder, true);
-        }
-    }
-}
-
-public sealed class ConsoleOwnFolderTests
-{
-    /// <summary>
-    /// The console as the README starts it, from its own build folder, with a strategy's assembly put beside it: the
-    /// parts it loads (Market Replay on the emulator) lie there, so it runs the backtest for the client.
-    /// </summary>
-    [Fact]
-    public void TheConsoleStartedFromItsOwnFolder_RunsAStrategyPutBesideIt()
-    {
-        History.InitializeCore();
-        var quotes = History.WriteQuotesFile((0, 100, 99.5), (1, 101, 100.5));
-        // a copy of 069's output folder (same configuration and target as this one), so the strategy put there stays there
-        var build = new DirectoryInfo(AppContext.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar));
-        var own = Path.Combine(build.Parent.Parent.Parent.Parent.Parent.FullName, "069_ConsoleBusinessLayer", "bin", build.Parent.Name, build.Name);
-        var folder = Path.Combine(Path.GetTempPath(), "console-" + Guid.NewGuid().ToString("N"));
-        foreach (var file in Directory.EnumerateFiles(own, "*", SearchOption.AllDirectories))
-        {
-            var target = Path.Combine(folder, Path.GetRelativePath(own, file));
-            Directory.CreateDirectory(Path.GetDirectoryName(target));
-            File.Copy(file, target);
-        }
-        File.Copy(typeof(BuyOnStartStrategy).Assembly.Location, Path.Combine(folder, Path.GetFileName(typeof(BuyOnStartStrategy).Assembly.Location)));
-        using var console = ConsoleProcess.StartListening(out int port, folder);
-
-        var backtest = Core.Instance.Connections.CreateConnection(Core.Instance.Connections.CreateTechnicalConnectionInfo("Own folder backtesting", "ConsoleConnectVendor", new List<SettingItem>
-        {
-            new SettingItemString("StrategyKey", $"{typeof(BuyOnStartStrategy).FullName}|{typeof(BuyOnStartStrategy).Assembly.GetName().Name}"),
-            new SettingItemObject("StrategySettings", new List<SettingItem> { new SettingItemInteger("Quantity", 3) }),
-            new SettingItemDateTime("fromDateTime", History.Start),
-            new SettingItemDateTime("toDateTime", History.Start.AddMinutes(1)),
-            new SettingItemDateTime("quoteGenerationStartDateTime", History.Start),
-            new SettingItemObject("HistoryPlayerSpeed", new SetHistoryPlayerSpeedRequest { HistoryPlayerSpeed = HistoryPlayerSpeed.Fast }),
-            new SettingItemObject("SnapshotStream", History.Snapshot()),
-            new SettingItemString("quotesCachePath", quotes),
-            new SettingItemObject("SymbolParams", History.SymbolParams()),
-            new SettingItemBoolean("IsQuickBacktesting", true),
-            new SettingItemObject("CONSOLE_START_PARAMETERS", new ConsoleStartupOptions { SocketAddress = "127.0.0.1", SocketPort = port })
-        }));
-        try
-        {
-            var connecting = Task.Run(backtest.Connect);
-            Assert.True(connecting.Wait(TimeSpan.FromSeconds(60)), "No start response: " + console.Output);
-            Assert.True(connecting.Result.Success, connecting.Result.Message + console.Output);
-            History.WaitFor(() => backtest.BusinessObjects.Positions.Length == 1, "the backtest's result", 60);
-            var position = backtest.BusinessObjects.Positions.Single();
-            Assert.Equal((Side.Buy, 3d, 100d), (position.Side, position.Quantity, position.OpenPrice));
-        }
-        finally
-        {
-            Core.Instance.Connections.RemoveConnection(backtest);
-            console.Process.WaitForExit(30000);
-            History.RemoveEmptyVendorFolder("Market Replay");
-            File.Delete(quotes);
             Directory.Delete(folder, true);
         }
     }

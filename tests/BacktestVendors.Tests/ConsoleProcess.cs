@@ -5,7 +5,7 @@ using System.Text;
 
 namespace BacktestVendors.Tests;
 
-/// <summary>The backtest console (Console.StarterNew of a folder, this output folder by default) started as a child process on 127.0.0.1.</summary>
+/// <summary>The backtest console (Console.StarterNew of a folder) started as a child process on 127.0.0.1.</summary>
 internal sealed class ConsoleProcess : IDisposable
 {
     private readonly StringBuilder output = new();
@@ -59,12 +59,12 @@ internal sealed class ConsoleProcess : IDisposable
     /// Starts the console on a free port of 127.0.0.1 and waits until it listens; a port that another process took
     /// between the probe and the console's bind is given up for another one.
     /// </summary>
-    public static ConsoleProcess StartListening(out int port, string folder = null)
+    public static ConsoleProcess StartListening(out int port, string folder)
     {
         for (int attempt = 0; ; attempt++)
         {
             port = FreePort();
-            var console = new ConsoleProcess(folder ?? AppContext.BaseDirectory, "--address", "127.0.0.1", "--port", port.ToString());
+            var console = new ConsoleProcess(folder, "--address", "127.0.0.1", "--port", port.ToString());
             if (console.WaitForOutput("Waiting for a connection...", timeoutMs: 60000))
                 return console;
             string output = console.Output;
@@ -72,6 +72,25 @@ internal sealed class ConsoleProcess : IDisposable
             if (attempt == 2)
                 throw new InvalidOperationException("The console did not start listening: " + output);
         }
+    }
+
+    /// <summary>
+    /// A copy of the console's own build folder (069's output of this configuration and target) with the strategy's
+    /// assembly put beside it, as the README says.
+    /// </summary>
+    public static string CopyOwnFolderWith(System.Reflection.Assembly strategy)
+    {
+        var build = new DirectoryInfo(AppContext.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar));
+        var own = Path.Combine(build.Parent.Parent.Parent.Parent.Parent.FullName, "069_ConsoleBusinessLayer", "bin", build.Parent.Name, build.Name);
+        var folder = Path.Combine(Path.GetTempPath(), "console-" + Guid.NewGuid().ToString("N"));
+        foreach (var file in Directory.EnumerateFiles(own, "*", SearchOption.AllDirectories))
+        {
+            var target = Path.Combine(folder, Path.GetRelativePath(own, file));
+            Directory.CreateDirectory(Path.GetDirectoryName(target));
+            File.Copy(file, target);
+        }
+        File.Copy(strategy.Location, Path.Combine(folder, Path.GetFileName(strategy.Location)));
+        return folder;
     }
 
     private static int FreePort()

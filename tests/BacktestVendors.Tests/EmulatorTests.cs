@@ -22,10 +22,14 @@ public sealed class EmulatorTests
             Assert.True(result.Success, result.Message);
             Assert.Equal(new[] { "AAPL", "ES", "EUR/USD" }, connection.BusinessObjects.Symbols.Select(s => s.Id).Order());
             var symbol = connection.BusinessObjects.GetSymbol("ES");
+            Assert.Equal(0.25, symbol.VariableTickList?.FirstOrDefault()?.TickSize);
             var quotes = new ConcurrentQueue<(double Bid, double Ask)>();
             QuoteHandler onQuote = (_, quote) => quotes.Enqueue((quote.Bid, quote.Ask));
             symbol.NewQuote += onQuote;
-            History.WaitFor(() => quotes.Select(q => q.Bid).Distinct().Count() > 2, "generated books that move");
+            History.WaitFor(() => quotes.Select(q => q.Bid).Distinct().Count() > 5, "generated books that move");
+            // the generator steps prices by the first tick of the snapshot's tick list (none carried, it stepped by
+            // 0.00001 and quoted 5020.12476…)
+            Assert.All(quotes.SelectMany(q => new[] { q.Bid, q.Ask }), price => Assert.Equal(0, Math.Abs(price / 0.25 - Math.Round(price / 0.25)), 9));
             var first = quotes.First();
             Assert.True(first.Ask > first.Bid, $"{first.Bid} / {first.Ask}");
             Assert.InRange(first.Bid, 5020.125 - 10.25, 5020.125 + 10.25);
@@ -44,35 +48,6 @@ public sealed class EmulatorTests
             History.WaitFor(() => quotes.Count > seen, "a book after the fill");
             Assert.InRange(position.OpenPrice, quotes.Min(q => q.Bid), quotes.Max(q => q.Ask));
             symbol.NewQuote -= onQuote;
-        }
-        finally
-        {
-            Core.Instance.Connections.RemoveConnection(connection);
-            History.RemoveEmptyVendorFolder("Emulator");
-        }
-    }
-    [Fact]
-    public void Emulator_QuotesEsFromItsShippedSnapshot_InWholeStepsOfItsTick()
-    {
-        History.InitializeCore();
-
-        // The generator steps prices by the first tick of the symbol's tick list, which the snapshot carries: ES's is
-        // 0.25 (none carried, it stepped by 0.00001 and quoted 5020.12476…).
-        var info = EmulatorVendor.EmulatorVendor.GetVendorMetaData().GetDefaultConnections()[0];
-        info.Name = "Emulator " + Guid.NewGuid().ToString("N");
-        info.Settings = new List<SettingItem> { new SettingItemInteger("TimerChange", 50) };
-        var connection = Core.Instance.Connections.CreateConnection(info);
-        try
-        {
-            Assert.True(connection.Connect().Success);
-            var symbol = connection.BusinessObjects.GetSymbol("ES");
-            Assert.Equal(0.25, symbol.VariableTickList?.FirstOrDefault()?.TickSize);
-            var quotes = new ConcurrentQueue<(double Bid, double Ask)>();
-            QuoteHandler onQuote = (_, quote) => quotes.Enqueue((quote.Bid, quote.Ask));
-            symbol.NewQuote += onQuote;
-            History.WaitFor(() => quotes.Select(q => q.Bid).Distinct().Count() > 5, "generated books that move", 60);
-            symbol.NewQuote -= onQuote;
-            Assert.All(quotes.SelectMany(q => new[] { q.Bid, q.Ask }), price => Assert.Equal(0, Math.Abs(price / 0.25 - Math.Round(price / 0.25)), 9));
         }
         finally
         {
