@@ -400,11 +400,7 @@ public sealed class DxFeedTestServer : IDisposable
             writer = new StreamWriter(client.GetStream(), new UTF8Encoding(false)) { AutoFlush = true, NewLine = "\n" };
         }
 
-        public bool Has(string type, string symbol)
-        {
-            lock (subscriptions)
-                return authorized && subscriptions.Any(s => s.Type == type && s.Symbol == symbol);
-        }
+        public bool Has(string type, string symbol) => Count(type, symbol) > 0;
 
         public int Count(string type, string symbol)
         {

@@ -248,13 +248,7 @@ public sealed class MelviRioTestServer : IDisposable
             }
 
             if (order.OrderRemove != null && Orders.TryRemove(order.OrderRemove.OrgServerId, out var removed))
-            {
-                removed.OrderState = OrderInfoMsg.OrderStateEnum.Canceled;
-                removed.SeqServerId = Interlocked.Increment(ref nextServerId);
-                var reply = new ServerResponseMsg();
-                reply.OrderInfoes.Add(removed);
-                Send(ws, reply);
-            }
+                Cancel(ws, removed);
         }
 
         if (request.CancelFlatReq != null)
@@ -265,15 +259,8 @@ public sealed class MelviRioTestServer : IDisposable
             if (req.Action is CancelFlatReqMsg.ActionEnum.Cancel or CancelFlatReqMsg.ActionEnum.FlatCancel)
             {
                 foreach (var order in Orders.Values.Where(o => o.AccNumber == req.AccNumber && (contracts.Length == 0 || contracts.Contains(o.ContractId))).ToList())
-                {
-                    if (!Orders.TryRemove(order.OrgServerId, out _))
-                        continue;
-                    order.OrderState = OrderInfoMsg.OrderStateEnum.Canceled;
-                    order.SeqServerId = Interlocked.Increment(ref nextServerId);
-                    var reply = new ServerResponseMsg();
-                    reply.OrderInfoes.Add(order);
-                    Send(ws, reply);
-                }
+                    if (Orders.TryRemove(order.OrgServerId, out _))
+                        Cancel(ws, order);
             }
             if (req.Action is CancelFlatReqMsg.ActionEnum.Flat or CancelFlatReqMsg.ActionEnum.FlatCancel)
             {
@@ -308,6 +295,16 @@ public sealed class MelviRioTestServer : IDisposable
             }
             Send(ws, new ServerResponseMsg { CancelFlatMsg = result });
         }
+    }
+
+    /// <summary>Reports a removed working order as cancelled.</summary>
+    private void Cancel(WebSocket ws, OrderInfoMsg order)
+    {
+        order.OrderState = OrderInfoMsg.OrderStateEnum.Canceled;
+        order.SeqServerId = Interlocked.Increment(ref nextServerId);
+        var reply = new ServerResponseMsg();
+        reply.OrderInfoes.Add(order);
+        Send(ws, reply);
     }
 
     /// <summary>
