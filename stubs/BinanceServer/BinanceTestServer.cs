@@ -440,13 +440,18 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
     private void Push(IEnumerable<string> streams, JsonNode message)
     {
         var names = streams.ToHashSet(StringComparer.Ordinal);
-        foreach (var session in wsSessions.Keys)
+        Push(session =>
         {
             lock (session.Streams)
-            {
-                if (!session.Streams.Overlaps(names))
-                    continue;
-            }
+                return session.Streams.Overlaps(names);
+        }, message);
+    }
+
+    /// <summary>Sends an event to every session the filter takes.</summary>
+    private void Push(Func<WsSession, bool> to, JsonNode message)
+    {
+        foreach (var session in wsSessions.Keys.Where(to))
+        {
             try
             {
                 SendAsync(session, message.DeepClone(), CancellationToken.None).GetAwaiter().GetResult();
@@ -648,18 +653,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
                 }).ToArray()),
             });
         }
-        foreach (var session in wsSessions.Keys.Where(x => x.Account == account && x.UserDataMarket == "spot"))
-        {
-            try
-            {
-                foreach (var e in events)
-                    SendAsync(session, new JsonObject { ["subscriptionId"] = 0, ["event"] = e.DeepClone() }, CancellationToken.None).GetAwaiter().GetResult();
-            }
-            catch (Exception e) when (e is WebSocketException or ObjectDisposedException)
-            {
-                // the session is closing
-            }
-        }
+        foreach (var e in events)
+            Push(x => x.Account == account && x.UserDataMarket == "spot", new JsonObject { ["subscriptionId"] = 0, ["event"] = e });
         return o;
     }
 }

@@ -140,13 +140,19 @@ public sealed partial class HuobiTestServer
         data["execAmt"] = filled.ToString(CultureInfo.InvariantCulture);
         data["remainAmt"] = (size - filled).ToString(CultureInfo.InvariantCulture);
         data["orderStatus"] = (string)order["state"];
+        return PushPrivate(topics => topics.Contains("orders#*") || topics.Contains("orders#" + symbol) ? "orders#" + symbol : null, data);
+    }
+
+    /// <summary>Sends data to the private sessions signed in, on the channel their topics give (none: not sent). Returns how many got it.</summary>
+    private int PushPrivate(Func<HashSet<string>, string> channelOf, JsonObject data)
+    {
         var sent = 0;
         foreach (var session in Sessions.Where(s => s.Path == PRIVATE_PATH && s.State.ContainsKey(AUTHED)))
         {
             var topics = (HashSet<string>)session.State[TOPICS];
             string channel;
             lock (topics)
-                channel = topics.Contains("orders#*") || topics.Contains("orders#" + symbol) ? "orders#" + symbol : null;
+                channel = channelOf(topics);
             if (channel == null)
                 continue;
             session.Send(new JsonObject { ["action"] = "push", ["ch"] = channel, ["data"] = data.DeepClone() }.ToJsonString());
@@ -165,15 +171,7 @@ public sealed partial class HuobiTestServer
             ["available"] = available.ToString(CultureInfo.InvariantCulture), ["changeType"] = changeType, ["accountType"] = "trade",
             ["changeTime"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
         };
-        foreach (var session in Sessions.Where(s => s.Path == PRIVATE_PATH && s.State.ContainsKey(AUTHED)))
-        {
-            var topics = (HashSet<string>)session.State[TOPICS];
-            string channel;
-            lock (topics)
-                channel = topics.FirstOrDefault(t => t.StartsWith("accounts.update#"));
-            if (channel != null)
-                session.Send(new JsonObject { ["action"] = "push", ["ch"] = channel, ["data"] = data.DeepClone() }.ToJsonString());
-        }
+        PushPrivate(topics => topics.FirstOrDefault(t => t.StartsWith("accounts.update#")), data);
     }
 
     private void OnPrivateConnected(WebSocketSession session) =>

@@ -86,18 +86,19 @@ public sealed class WooXFixture : IDisposable
         Assert.True(result.Success, result.Message);
     }
 
-    /// <summary>A connection of the listed WOO X connection with the user's keys and the server's addresses.</summary>
-    public Connection CreateConnection(string applicationId, string apiKey, string secret)
+    /// <summary>A connection of the listed WOO X connection with the user's keys and the server's addresses (the fixture's server unless given).</summary>
+    public Connection CreateConnection(string applicationId, string apiKey, string secret, WooXServer server = null)
     {
+        server ??= Server;
         var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == Resources.VendorName);
         var settings = global::WooXVendor.WooXVendor.GetVendorMetaData().GetConnectionParameters();
         settings.GetItemByPath(Resources.ConnectionParametersInfo, Resources.ApplicationIdKey).Value = applicationId;
         settings.GetItemByPath(Resources.ConnectionParametersInfo, Resources.ApiKeyKey).Value = apiKey;
         settings.GetItemByPath(Resources.ConnectionParametersInfo, Resources.SecretKey).Value = new PasswordHolder(secret);
-        settings.Add(new SettingItemString("RestAPI", Server.RestUrl));
-        settings.Add(new SettingItemString("HistoricalKlineRestAPI", Server.RestUrl));
-        settings.Add(new SettingItemString("MarketWs", Server.StreamUrl));
-        settings.Add(new SettingItemString("TradingWs", Server.PrivateStreamUrl));
+        settings.Add(new SettingItemString("RestAPI", server.RestUrl));
+        settings.Add(new SettingItemString("HistoricalKlineRestAPI", server.RestUrl));
+        settings.Add(new SettingItemString("MarketWs", server.StreamUrl));
+        settings.Add(new SettingItemString("TradingWs", server.PrivateStreamUrl));
         return Core.Instance.Connections.CreateConnection(new ConnectionInfo
         {
             Name = info.Name + " " + Guid.NewGuid().ToString("N"),

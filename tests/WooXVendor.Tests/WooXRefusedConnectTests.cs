@@ -1,6 +1,5 @@
 using ExchangeServers;
 using TradingPlatform.BusinessLayer;
-using Connection = TradingPlatform.BusinessLayer.Connection;
 
 namespace WooXVendorTests;
 
@@ -27,17 +26,10 @@ public sealed class WooXRefusedConnectTests
         server.AddToken("BTC", 8);
         server.AddToken("USDT", 6);
         server.AddApiKey("key-1", "secret-1");
-        Connection Create(string secret)
-        {
-            var connection = fixture.CreateConnection("app-1", "key-1", secret);
-            foreach (var (name, url) in new[] { ("RestAPI", server.RestUrl), ("HistoricalKlineRestAPI", server.RestUrl), ("MarketWs", server.StreamUrl), ("TradingWs", server.PrivateStreamUrl) })
-                connection.Settings.Single(s => s.Name == name).Value = url;
-            return connection;
-        }
 
-        var refused = Create("wrong-secret");
+        var refused = fixture.CreateConnection("app-1", "key-1", "wrong-secret", server);
         Assert.False(refused.Connect().Success);
-        var connection = Create("secret-1");
+        var connection = fixture.CreateConnection("app-1", "key-1", "secret-1", server);
         try
         {
             var result = connection.Connect();
