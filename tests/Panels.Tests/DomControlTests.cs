@@ -186,14 +186,16 @@ public class DomControlTests
         control.Symbol = symbol;
         control.Account = account;
         var model = Field<DOMDataModelBase>(control, "dataModel");
-        lock (model.ObjectSynchronizer)
-            model.RecalculateItems();
-
         var bids = Field<ScalperColumnRendererBase>(control, "bidSizeRenderer");
         var asks = Field<ScalperColumnRendererBase>(control, "askSizeRenderer");
-        var row = model.Items.ToDictionary(i => i.Price);
-        Assert.Equal(("3", "7", null), (bids.GetCellText(row[99.5]), bids.GetCellText(row[99]), bids.GetCellText(row[100])));
-        Assert.Equal(("2", "4", null), (asks.GetCellText(row[100]), asks.GetCellText(row[100.5]), asks.GetCellText(row[99.5])));
+        // the control's own timer rebuilds the rows too: read the rows and cells under the model's lock, as it swaps them
+        lock (model.ObjectSynchronizer)
+        {
+            model.RecalculateItems();
+            var row = model.Items.ToDictionary(i => i.Price);
+            Assert.Equal(("3", "7", null), (bids.GetCellText(row[99.5]), bids.GetCellText(row[99]), bids.GetCellText(row[100])));
+            Assert.Equal(("2", "4", null), (asks.GetCellText(row[100]), asks.GetCellText(row[100.5]), asks.GetCellText(row[99.5])));
+        }
 
         Click(control, NativeMouseButtons.Left, new Point(bids.Rectangle.X + 3, model.PriceToPixel(bids.Rectangle.Top, 99) + 3));
 
@@ -253,9 +255,11 @@ public class DomControlTests
             Mouse(control, "OnMouseUp", NativeMouseButtons.Left, new Point(x, model.PriceToPixel(column.Rectangle.Top, to) + 3));
         }
 
+        var tp = sellByPrice[101d]!;
         Drag(buy, 99, 98.5);
         int Modified() { lock (vendor.Modified) return vendor.Modified.Count(m => m.OrderId == order.Id); }
-        Assert.True(SpinWait.SpinUntil(() => Modified() == 1, 60000));
+        // the DOM sends the modify off its thread and, once it returns, puts the TP tool dragged along back at its price
+        Assert.True(SpinWait.SpinUntil(() => Modified() == 1 && double.IsNaN((double)tp.GetType().GetProperty("ParentDraggedPrice")!.GetValue(tp)!), 60000));
         var modified = vendor.Modified.Single(m => m.OrderId == order.Id);
         Assert.Equal((98.5, 100.5), (modified.Price, modified.TakeProfit.Price));
 
@@ -339,11 +343,14 @@ public class DomControlTests
         {
             var control = Field<DOMControl>(panel, "ladder");
             var model = Field<DOMDataModelBase>(control, "dataModel");
-            lock (model.ObjectSynchronizer)
-                model.RecalculateItems();
             var asks = Field<ScalperColumnRendererBase>(control, "askSizeRenderer");
-            var row = model.Items.ToDictionary(i => i.Price);
-            Assert.Equal(("2", "4"), (asks.GetCellText(row[100]), asks.GetCellText(row[100.5])));
+            // the control's own timer rebuilds the rows too: read the rows and cells under the model's lock, as it swaps them
+            lock (model.ObjectSynchronizer)
+            {
+                model.RecalculateItems();
+                var row = model.Items.ToDictionary(i => i.Price);
+                Assert.Equal(("2", "4"), (asks.GetCellText(row[100]), asks.GetCellText(row[100.5])));
+            }
 
             var entry = PanelTests.Open<OrderEntryPanel.EmbeddedOrderEntryPanel>("EmbeddedOrderEntry");
             entry.PluginState = PluginState.Populated;
@@ -532,15 +539,17 @@ public class DomControlTests
         control.Populate();
         control.Symbol = symbol;
         var model = Field<DOMDataModelBase>(control, "dataModel");
-        lock (model.ObjectSynchronizer)
-            model.RecalculateItems();
-
-        var row = model.Items.ToDictionary(i => i.Price);
         var column = (string name) => Field<ScalperColumnRendererBase>(control, name);
-        Assert.Equal((16d, 10d, 6d), (column("sizeRenderer").TotalValue, column("bidSizeRenderer").TotalValue, column("askSizeRenderer").TotalValue));
-        Assert.Equal(("1", "1", 4d), (column("countRenderer").GetCellText(row[99]), column("countRenderer").GetCellText(row[100]), column("countRenderer").TotalValue));
         var cumulative = column("bidCummulativeCountRenderer");
-        Assert.Equal(("1", "2", null), (cumulative.GetCellText(row[99.5]), cumulative.GetCellText(row[99]), cumulative.GetCellText(row[100])));
+        // the control's own timer rebuilds the rows too: read the rows and cells under the model's lock, as it swaps them
+        lock (model.ObjectSynchronizer)
+        {
+            model.RecalculateItems();
+            var row = model.Items.ToDictionary(i => i.Price);
+            Assert.Equal((16d, 10d, 6d), (column("sizeRenderer").TotalValue, column("bidSizeRenderer").TotalValue, column("askSizeRenderer").TotalValue));
+            Assert.Equal(("1", "1", 4d), (column("countRenderer").GetCellText(row[99]), column("countRenderer").GetCellText(row[100]), column("countRenderer").TotalValue));
+            Assert.Equal(("1", "2", null), (cumulative.GetCellText(row[99.5]), cumulative.GetCellText(row[99]), cumulative.GetCellText(row[100])));
+        }
     }
 
     // The DOM's book-changes columns are src/_'s own (냤냏 on ScalperRendererWithTradesProfile, fed by the model's
@@ -573,8 +582,10 @@ public class DomControlTests
         {
             vendor.SendBook(id, [(99.5, 3), (99, 5)], [(100, 2), (100.5, 4)]);
             lock (model.ObjectSynchronizer)
+            {
                 model.RecalculateItems();
-            return model.Items.Any(i => i.Price == 99 && i.Size == 5);
+                return model.Items.Any(i => i.Price == 99 && i.Size == 5);
+            }
         }, 60000));
 
         using var bitmap = new Bitmap(600, 400);
@@ -668,8 +679,10 @@ public class DomControlTests
         Assert.True(SpinWait.SpinUntil(() =>
         {
             lock (model.ObjectSynchronizer)
+            {
                 model.RecalculateItems();
-            return model.Items.Any(i => i.Price == 100.5 && i.AdditionalType.HasFlag(ScalperDataItemAdditionalType.Last));
+                return model.Items.Any(i => i.Price == 100.5 && i.AdditionalType.HasFlag(ScalperDataItemAdditionalType.Last));
+            }
         }, 60000));
 
         using var bitmap = new Bitmap(600, 400);
