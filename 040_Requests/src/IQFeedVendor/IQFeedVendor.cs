@@ -278,10 +278,13 @@ namespace IQFeedVendor
                     {
                         if (!symbolSubscriptions[symbol].SubscibeLevel.HasFlag(SubscibeType.Level1))
                         {
-                            if (!IsSubscribedSymbol(symbol))
-                                parcer.Submit(new UpdateSymbolMessage { Symbol = symbol });
-
+                            // The flag is set before the watch goes out: the service answers it with the
+                            // symbol's current values at once, which are dropped while the flag is unset.
+                            var watched = IsSubscribedSymbol(symbol);
                             symbolSubscriptions[symbol].SubscibeLevel |= SubscibeType.Level1;
+
+                            if (!watched)
+                                parcer.Submit(new UpdateSymbolMessage { Symbol = symbol });
                         }
 
                         break;
@@ -305,10 +308,13 @@ namespace IQFeedVendor
                     {
                         if (!symbolSubscriptions[symbol].SubscibeLevel.HasFlag(SubscibeType.Trades))
                         {
-                            if (!IsSubscribedSymbol(symbol))
-                                parcer.Submit(new UpdateSymbolMessage { Symbol = symbol });
-
+                            // The flag is set before the watch goes out: the service answers it with the
+                            // symbol's current values at once, which are dropped while the flag is unset.
+                            var watched = IsSubscribedSymbol(symbol);
                             symbolSubscriptions[symbol].SubscibeLevel |= SubscibeType.Trades;
+
+                            if (!watched)
+                                parcer.Submit(new UpdateSymbolMessage { Symbol = symbol });
                         }
 
                         break;
