@@ -2,8 +2,8 @@
 // spot.usertrades, spot.balances, futures.orders, futures.usertrades, futures.positions, futures.balances; auth {method, KEY, SIGN} with
 // SIGN = hex(HMAC-SHA512(secret, SignPrefix + channel + SignMiddle + time)), method AuthMethod, the three texts set by
 // the caller as the vendor's own hidden strings give them; futures ones scoped to the user id),
-// the exchange's own fills and cancels of resting orders pushed on them, balance changes, a spot market order's fill (at
-// its pair's last trade, booked into the spot balances), USDT-settled positions kept
+// the exchange's own fills and cancels of resting orders pushed on them, balance changes, a spot market order's fills (against
+// its pair's held book, else at its last trade; booked into the spot balances), USDT-settled positions kept
 // from the fills, amending resting orders (spot PATCH /spot/orders/{id} one field a call, futures PUT
 // /futures/usdt/orders/{id}), and the REST routes of positions, the account's fills (spot /spot/my_trades, futures
 // /futures/usdt/my_trades_timerange) and finished orders (spot /spot/orders?status=finished, futures
@@ -115,14 +115,39 @@ public sealed partial class GateIOTestServer
         lock (fills) fills.Add(fill);
     }
 
-    /// <summary>A spot market order's fill: pushed as any fill, then booked into the spot balances (the cost and the fee,
-    /// in the quote currency as the fill says, against the base amount) and the two changed balances pushed.</summary>
-    private void FillSpotMarket(OrderRow o, double price)
+    /// <summary>A spot market order's fills: where the pair has a held book, a buy takes its asks from the best and a sell its
+    /// bids, each level at its price up to the order's amount (the levels taken reduced, a rest the book can't fill cancelled
+    /// as an ioc order's is); else the whole amount at the last trade. Pushed as any fill, then booked into the spot balances
+    /// (the cost and the fee, in the quote currency as the fill says, against the base amount) and the two changed balances pushed.</summary>
+    private void FillSpotMarket(OrderRow o, double lastPrice)
     {
-        Fill(o.Id, o.Amount, price);
+        var taken = new List<(double Price, double Amount)>();
+        if (spotBooks.TryGetValue(o.Symbol, out var book))
+        {
+            var levels = o.Side == "buy" ? book.Asks : book.Bids;
+            lock (levels)
+                for (double left = o.Amount; left > 0 && levels.Count > 0; left -= taken[^1].Amount)
+                {
+                    taken.Add((levels[0][0], Math.Min(left, levels[0][1])));
+                    if ((levels[0][1] -= taken[^1].Amount) <= 0)
+                        levels.RemoveAt(0);
+                }
+        }
+        else
+        {
+            taken.Add((lastPrice, o.Amount));
+        }
+
+        foreach (var (price, amount) in taken)
+            Fill(o.Id, amount, price);
+        if (o.Open)
+        {
+            o.Open = false;
+            PushOrder(o, "finish", "ioc");
+        }
         string[] currencies = o.Symbol.Split('_');
-        double sign = o.Side == "buy" ? 1 : -1, value = o.Amount * price;
-        Book(currencies[0], sign * o.Amount);
+        double sign = o.Side == "buy" ? 1 : -1, value = taken.Sum(t => t.Amount * t.Price);
+        Book(currencies[0], sign * taken.Sum(t => t.Amount));
         Book(currencies[1], -sign * value - value * 0.001);
     }
 

@@ -1,6 +1,7 @@
 // Stands in for the Gate.io exchange: the APIv4 REST routes the 006 vendor calls (spot currency pairs, time,
 // candlesticks and trades; the held futures contracts of each settle (usdt, btc) and candlesticks; signed spot and futures accounts, open and finished orders,
 // placing, amending and cancelling spot and USDT-settled futures orders) and the v4 WebSocket streams (subscribe/unsubscribe of channels, "update" pushes) on 127.0.0.1.
+// The last spot.order_book snapshot published for a pair is its held book, which its market orders fill against.
 // Signed requests are checked as the exchange documents them: KEY, Timestamp and
 // SIGN = hex(HMAC-SHA512(secret, METHOD\n/api/v4/path\nquery\nhex(SHA512(body))\ntimestamp)).
 using System.Collections.Concurrent;
@@ -30,6 +31,7 @@ public sealed partial class GateIOTestServer : LocalServer
     private readonly List<(string Settle, JsonObject Contract)> contracts = new();
     private readonly ConcurrentDictionary<string, (double Available, double Locked)> spotAccounts = new();
     private readonly ConcurrentDictionary<string, OrderRow> orders = new();
+    private readonly ConcurrentDictionary<string, (List<double[]> Asks, List<double[]> Bids)> spotBooks = new();
     private readonly ConcurrentDictionary<WebSocketSession, ConcurrentDictionary<string, byte>> subscriptions = new();
     private long nextId = 1000;
 
@@ -83,11 +85,16 @@ public sealed partial class GateIOTestServer : LocalServer
     /// <summary>Sends an update of a channel to the sessions subscribed to it for the payload.</summary>
     public void Publish(string channel, string payload, JsonNode result)
     {
+        if (channel == "spot.order_book" && result is JsonObject book)
+            spotBooks[payload] = (Levels(book["asks"]).OrderBy(l => l[0]).ToList(), Levels(book["bids"]).OrderByDescending(l => l[0]).ToList());
         var text = new JsonObject { ["time"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), ["channel"] = channel, ["event"] = "update", ["result"] = result }.ToJsonString();
         foreach (var (session, keys) in subscriptions)
             if (session.IsOpen && keys.ContainsKey(channel + "|" + payload))
                 session.Send(text);
     }
+
+    private static IEnumerable<double[]> Levels(JsonNode side)
+        => side.AsArray().Select(l => new[] { double.Parse((string)l[0], CultureInfo.InvariantCulture), double.Parse((string)l[1], CultureInfo.InvariantCulture) });
 
     protected override void OnMessage(WebSocketSession session, string text)
     {
@@ -189,15 +196,15 @@ public sealed partial class GateIOTestServer : LocalServer
                     return Fail(400, "INVALID_CURRENCY_PAIR", "Invalid currency pair " + pair);
                 var o = new OrderRow(Interlocked.Increment(ref nextId).ToString(), "spot", pair, (string)b["side"], (string)b["type"],
                     b["price"] == null ? 0 : double.Parse((string)b["price"], CultureInfo.InvariantCulture), double.Parse((string)b["amount"], CultureInfo.InvariantCulture));
-                // A market order fills at once at the pair's last trade (its fill, the finished order and the new balances
-                // pushed); a limit order rests.
+                // A market order fills at once against the pair's held book, else at its last trade (its fills, the finished
+                // order and the new balances pushed); a limit order rests.
                 JsonObject last;
                 lock (spotTrades) last = spotTrades.Where(t => (string)t["currency_pair"] == pair).MaxBy(t => long.Parse((string)t["create_time_ms"]));
-                if (o.Type == "market" && last == null)
+                if (o.Type == "market" && last == null && !spotBooks.ContainsKey(pair))
                     return Fail(400, "ORDER_POC_IMMEDIATE", "No trade to fill a market order at");
                 orders[o.Id] = o;
                 if (o.Type == "market")
-                    FillSpotMarket(o, double.Parse((string)last["price"], CultureInfo.InvariantCulture));
+                    FillSpotMarket(o, last == null ? 0 : double.Parse((string)last["price"], CultureInfo.InvariantCulture));
                 else
                     PushOrder(o, "put", null);
                 var reply = SpotOrder(o);

@@ -1,3 +1,4 @@
+using System.Text.Json.Nodes;
 using GateIOVendor.API.Websocket;
 using TradingPlatform.BusinessLayer;
 
@@ -56,25 +57,40 @@ public sealed class AccountStreamTests
     }
 
     // Fault: a spot market order filled on the exchange but nothing was pushed (no trade reached the core) and no fill was
-    // booked into the balances. It fills at the pair's last trade (20): its trade and the new balances come over the stream.
+    // booked into the balances; then it filled at the pair's last trade (20), not against the book. It takes the asks
+    // from the best: its trades and the new balances come over the stream, and the levels it took are gone from the book.
     [Fact]
     public void SpotMarketOrder_FillsAndBringsItsTradeAndBalances()
     {
         fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotUserTrades, "SOL_USDC") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotBalances, ""), "the signed channels");
         fixture.Server.SetSpotAccount("USDC", 1000);
         fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("USDC", out var usdc) && usdc.TotalBalance == 1000, "the USDC balance");
-
-        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        fixture.Server.Publish(GateIOWebsocketChannels.SpotOrderBook, "SOL_USDC", new JsonObject
         {
-            Symbol = fixture.Private.BusinessObjects.GetSymbol("SOL_USDC"), Account = fixture.SpotAccount, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 2, TimeInForce = TimeInForce.IOC
+            ["t"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["s"] = "SOL_USDC", ["bids"] = new JsonArray(new JsonArray("19.5", "3")), ["asks"] = new JsonArray(new JsonArray("20.5", "1.5"), new JsonArray("21", "4"))
         });
 
-        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
-        fixture.WaitFor(() => fixture.Private.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the trade");
-        Assert.Equal((Side.Buy, 20d, 2d), fixture.Private.BusinessObjects.Trades.Where(t => t.OrderId == placed.OrderId).Select(t => (t.Side, t.Price, t.Quantity)).Single());
-        // 40 and the fee of 0.1 % paid in USDC, 2 SOL received
-        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("USDC", out var usdc) && Math.Abs(usdc.TotalBalance - 959.96) < 1e-9, "the USDC balance after the fill");
+        string BuyAtMarket(double quantity)
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Private.BusinessObjects.GetSymbol("SOL_USDC"), Account = fixture.SpotAccount, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = quantity, TimeInForce = TimeInForce.IOC
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            return placed.OrderId;
+        }
+        (Side, double, double)[] Trades(string orderId, int count)
+        {
+            fixture.WaitFor(() => fixture.Private.BusinessObjects.Trades.Count(t => t.OrderId == orderId) == count, "the trades");
+            return fixture.Private.BusinessObjects.Trades.Where(t => t.OrderId == orderId).Select(t => (t.Side, t.Price, t.Quantity)).OrderBy(t => t.Price).ToArray();
+        }
+
+        Assert.Equal(new[] { (Side.Buy, 20.5, 1.5), (Side.Buy, 21d, 0.5) }, Trades(BuyAtMarket(2), 2));
+        // 30.75 + 10.5 and the fee of 0.1 % paid in USDC, 2 SOL received
+        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("USDC", out var usdc) && Math.Abs(usdc.TotalBalance - 958.70875) < 1e-9, "the USDC balance after the fill");
         fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("SOL", out var sol) && sol.TotalBalance == 2, "the SOL balance after the fill");
+        // The best ask was taken: the next buy fills at 21.
+        Assert.Equal(new[] { (Side.Buy, 21d, 1d) }, Trades(BuyAtMarket(1), 1));
     }
 
     // Job: close position (the positions screen's close, which the vendor refused): a long contract position is closed by

@@ -4,7 +4,7 @@ using TradingPlatform.BusinessLayer;
 namespace GateIOVendor.Tests;
 
 /// <summary>
-/// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, SOL_USDC with a trade (its market orders' price), the BTC_USDT perpetual, the BTC-settled BTC_USD perpetual, minute candles and trades
+/// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, SOL_USDC with a trade (its market orders' price where no book is fed), the BTC_USDT perpetual, the BTC-settled BTC_USD perpetual, minute candles and trades
 /// of BTC_USDT, USDT and BTC spot balances), the part's endpoints pointed at it, the core initialized from the output
 /// folder, and two connected connections: public (Autodetect) and private (Real, keyed).
 /// </summary>
