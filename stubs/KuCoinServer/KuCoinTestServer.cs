@@ -4,7 +4,9 @@
 // subscribe/unsubscribe with ack, data messages) on 127.0.0.1. Each token has its own endpoint; only a connection
 // opened with a bullet-private token may subscribe the private topics, where the account's order changes are
 // pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange; a
-// market order fills at once at its symbol's last trade, a spot one booked into the trade accounts),
+// spot market order fills at once against the book last published on /spotMarket/level2Depth5:{symbol} (a buy walks the
+// asks from the best, a sell the bids, taking the levels; what the book can't fill is canceled), or at its symbol's last
+// trade where no book was published, as a futures one does; a spot fill is booked into the trade accounts),
 // and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
 // position.change on /contract/position:{symbol}); a changed account row is pushed on /account/balance, a changed futures
 // wallet (GET /api/v1/account-overview?currency=) on /contractAccount/wallet (availableBalance.change, orderMargin.change). Private requests are checked like the exchange does:
@@ -52,6 +54,7 @@ public sealed class KuCoinTestServer : LocalServer
     private readonly ConcurrentDictionary<string, OrderRow> orders = new();
     private readonly ConcurrentDictionary<string, (double Equity, double Available, double OrderMargin, double Frozen)> wallets = new();
     private readonly ConcurrentDictionary<string, (double Rate, DateTime Next, TimeSpan Interval)> funding = new();
+    private readonly ConcurrentDictionary<string, (List<double[]> Bids, List<double[]> Asks)> books = new();
     private readonly ConcurrentDictionary<WebSocketSession, ConcurrentDictionary<string, byte>> subscriptions = new();
     private long nextId;
 
@@ -123,9 +126,11 @@ public sealed class KuCoinTestServer : LocalServer
     /// <summary>Topics some session subscribed to.</summary>
     public bool IsSubscribed(string topic) => subscriptions.Any(s => s.Key.IsOpen && s.Value.ContainsKey(topic));
 
-    /// <summary>Sends a data message of a topic to the sessions subscribed to it.</summary>
+    /// <summary>Sends a data message of a topic to the sessions subscribed to it; a spot book (level2Depth5) is kept as the symbol's book, best level first.</summary>
     public void Publish(string topic, string subject, JsonObject data)
     {
+        if (topic.StartsWith("/spotMarket/level2Depth5:"))
+            books[topic[(topic.IndexOf(':') + 1)..]] = (Levels(data["bids"], -1), Levels(data["asks"], 1));
         var text = new JsonObject { ["type"] = "message", ["topic"] = topic, ["subject"] = subject, ["data"] = data }.ToJsonString();
         foreach (var (session, topics) in subscriptions)
             if (session.IsOpen && topics.ContainsKey(topic))
@@ -133,6 +138,10 @@ public sealed class KuCoinTestServer : LocalServer
     }
 
     private static string Num(double v) => v.ToString(CultureInfo.InvariantCulture);
+
+    private static List<double[]> Levels(JsonNode levels, int sign) => levels!.AsArray()
+        .Select(l => new[] { double.Parse(l![0]!.ToString(), CultureInfo.InvariantCulture), double.Parse(l[1]!.ToString(), CultureInfo.InvariantCulture) })
+        .OrderBy(l => sign * l[0]).ToList();
 
     private static HttpResponseData Ok(JsonNode data) => new(200, new JsonObject { ["code"] = "200000", ["data"] = data }.ToJsonString());
 
@@ -274,14 +283,15 @@ public sealed class KuCoinTestServer : LocalServer
                 return Fail(400, "100001", "size must be whole contracts");
             TradeRow last;
             lock (trades) last = trades.Where(t => t.Symbol == symbol).MaxBy(t => t.Time);
-            if (type == "market" && last == null)
+            var book = futures ? default : books.GetValueOrDefault(symbol);
+            if (type == "market" && last == null && book.Asks == null)
                 return Fail(400, "400100", "no trade to fill a market order at");
             var order = new OrderRow("o" + Interlocked.Increment(ref nextId), symbol, (string)body["side"], type, price,
                 size, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()) { Futures = futures };
             orders[order.Id] = order;
             PushOrderChange(order, "open", "open");
             if (type == "market")
-                FillMarket(order, last.Price);
+                FillMarket(order, book.Asks == null ? new List<double[]> { new[] { last.Price, size } } : order.Side == "buy" ? book.Asks : book.Bids);
             return Ok(new JsonObject { ["orderId"] = order.Id });
         }
 
@@ -341,17 +351,33 @@ public sealed class KuCoinTestServer : LocalServer
             MovePosition(order.Symbol, order.Side == "buy" ? size : -size, price);
     }
 
-    /// <summary>A market order fills at once at its symbol's last trade; a spot one is booked into the trade accounts (the
-    /// base size against its value in the quote currency), whose changes are pushed.</summary>
-    private void FillMarket(OrderRow order, double price)
+    /// <summary>A market order fills at once against the levels (price, size) given, best first, taking from each what it
+    /// fills; what they can't fill is canceled.</summary>
+    private void FillMarket(OrderRow order, List<double[]> levels)
     {
-        Fill(order.Id, price, order.Size);
+        lock (levels)
+            while (order.Active && levels.Count > 0)
+            {
+                var (price, size) = (levels[0][0], Math.Min(levels[0][1], order.Size - order.Filled));
+                if ((levels[0][1] -= size) <= 0)
+                    levels.RemoveAt(0);
+                FillMarket(order, price, size);
+            }
+        if (order.Active)
+            CancelAtExchange(order.Id);
+    }
+
+    /// <summary>A market order's fill at a price; a spot one is booked into the trade accounts (the
+    /// base size against its value in the quote currency), whose changes are pushed.</summary>
+    private void FillMarket(OrderRow order, double price, double size)
+    {
+        Fill(order.Id, price, size);
         if (order.Futures)
             return;
         SymbolRow symbol;
         lock (symbols) symbol = symbols.First(s => s.Symbol == order.Symbol);
         double sign = order.Side == "buy" ? 1 : -1;
-        foreach (var (currency, change) in new[] { (symbol.Base, sign * order.Size), (symbol.Quote, -sign * order.Size * price) })
+        foreach (var (currency, change) in new[] { (symbol.Base, sign * size), (symbol.Quote, -sign * size * price) })
         {
             var (balance, holds) = accounts.GetValueOrDefault((currency, "trade"));
             SetAccount(currency, "trade", balance + change, holds, "setted");

@@ -1,3 +1,4 @@
+using System.Text.Json.Nodes;
 using TradingPlatform.BusinessLayer;
 
 namespace KuCoinVendor.Tests;
@@ -58,13 +59,20 @@ public sealed class PrivateOrderFeedTests
     }
 
     // Fault: a market order stayed open at the exchange until the caller filled it, and no fill was booked into the
-    // balances. It fills at once at the symbol's last trade (2000): the trade and the new balances come over the feed.
+    // balances; then it filled at the symbol's last trade, not against its book. A buy of 0.25 walks the fed asks from
+    // the best (0.125 at 2000, the rest at 2004): both trades and the new balances come over the feed.
     [Fact]
     public void MarketOrderFills_TheTradeAndTheBalancesReachTheCore()
     {
         using var server = new KuCoinServer.KuCoinTestServer(KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
         server.AddSymbol("ETH-USDT", "ETH", "USDT", 0.0001, 10000, 0.0000001, 0.01);
-        server.AddTrade("ETH-USDT", DateTime.UtcNow, 2000, 1, "buy");
+        server.AddTrade("ETH-USDT", DateTime.UtcNow, 1990, 1, "buy");
+        server.Publish("/spotMarket/level2Depth5:ETH-USDT", "level2", new JsonObject
+        {
+            ["bids"] = new JsonArray(new JsonArray("1999", "1")),
+            ["asks"] = new JsonArray(new JsonArray("2000", "0.125"), new JsonArray("2004", "1")),
+            ["timestamp"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
+        });
         server.SetAccount("USDT", "trade", 1000);
         var connection = BehindGuardKuCoinVendor.CreateConnection(server.HttpUrl, string.Empty, KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
         var connected = connection.Connect();
@@ -80,9 +88,9 @@ public sealed class PrivateOrderFeedTests
             });
 
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
-            fixture.WaitFor(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the trade");
-            Assert.Equal((Side.Buy, 2000d, 0.25), connection.BusinessObjects.Trades.Where(t => t.OrderId == placed.OrderId).Select(t => (t.Side, t.Price, t.Quantity)).Single());
-            fixture.WaitFor(() => account.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance == 500) && account.Balances.Any(b => b.AssetId == "ETH" && b.TotalBalance == 0.25), "the balances after the fill");
+            fixture.WaitFor(() => connection.BusinessObjects.Trades.Count(t => t.OrderId == placed.OrderId) == 2, "the trades");
+            Assert.Equal(new[] { (Side.Buy, 2000d, 0.125), (Side.Buy, 2004d, 0.125) }, connection.BusinessObjects.Trades.Where(t => t.OrderId == placed.OrderId).Select(t => (t.Side, t.Price, t.Quantity)).OrderBy(t => t.Price));
+            fixture.WaitFor(() => account.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance == 499.5) && account.Balances.Any(b => b.AssetId == "ETH" && b.TotalBalance == 0.25), "the balances after the fill");
             Assert.Null(Core.Instance.GetOrderById(placed.OrderId, connection.Id));
         }
         finally
