@@ -33,11 +33,13 @@ public class OptionWatchlistPanelTests
 
     private static List<OptionWatchlistPaperTableItem> Rows(OptionWatchlistPanel panel, int count)
     {
+        // the rows hold the group rows too, once the table groups: wait for the item rows themselves
         var table = Table(panel);
-        for (int i = 0; i < 2400 && table.RowsArray.Count < count; i++)
+        List<OptionWatchlistPaperTableItem> Items() => table.RowsArray.ToList().Where(r => r is not TradingPlatform.PresentationLayer.Renderers.Table.TableGroupRow).Select(r => r.item).OfType<OptionWatchlistPaperTableItem>().ToList();
+        for (int i = 0; i < 2400 && Items().Count < count; i++)
             Thread.Sleep(25);
         table.OnTickAsync();
-        return table.RowsArray.Where(r => r is not TradingPlatform.PresentationLayer.Renderers.Table.TableGroupRow).Select(r => r.item).OfType<OptionWatchlistPaperTableItem>().ToList();
+        return Items();
     }
 
     private static IList<Symbol> Chain => Core.Instance.GetStrikes(Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single());
