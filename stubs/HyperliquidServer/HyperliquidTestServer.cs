@@ -7,9 +7,11 @@
 // time range, asked for under the part's hidden request type (the marker "{낒낢}" with user, startTime and endTime).
 // /exchange takes signed actions ("order" with limit orders, "cancel"): the signer is recovered from the EIP-712 Agent
 // signature over the Keccak hash of the MessagePack-packed action, the nonce and a zero vault byte, and must be the
-// wallet; orders rest here until cancelled or filled (Fill: a fill of a perpetual is booked into the wallet's position in
-// the coin and its account value, less the fee and with the PnL of the part it closes). The order reply's response, data, statuses, resting, oid
-// and error are the part's hidden keys, so markers ("{낓}", "{냇}", "{냐}", "{냝}", "{냜}", "{냻}").
+// wallet; an order crossing the book last published for its coin fills against it at once (levels taken from the best,
+// reduced; an IOC's rest cancelled, an IOC that crosses nothing refused), others and a GTC's rest rest here until
+// cancelled or filled (Fill: a fill of a perpetual is booked into the wallet's position in
+// the coin and its account value, less the fee and with the PnL of the part it closes). The order reply's response, data, statuses, resting, filled,
+// oid and error are the part's hidden keys, so markers ("{낓}", "{냇}", "{냐}", "{냝}", "{냂}", "{냜}", "{냻}").
 // The stream answers ping and subscribe/unsubscribe (trades, l2Book per coin; orderUpdates, userFills, clearinghouseState per user: userFills first sends the fills so far as a snapshot), pushes what
 // the tests publish to the subscribed sessions, and the wallet's order status changes, new fills and its account after a fill.
 using System.Globalization;
@@ -34,6 +36,7 @@ public class HyperliquidTestServer : LocalServer
     private readonly List<(string Coin, double Size, double EntryPrice)> positions = new();
     private readonly List<(string Coin, int Token, double Total, double Hold)> spotBalances = new();
     private readonly List<JsonObject> fills = new();
+    private readonly Dictionary<string, List<(double Price, double Size)>[]> books = new();
     private long nextOrderId = 5000;
 
     public HyperliquidTestServer(string wallet, double accountValue, bool mainnet = true)
@@ -81,17 +84,17 @@ public class HyperliquidTestServer : LocalServer
     }
 
     /// <summary>
-    /// Fills a resting order at its limit price, in part or whole (a taker fee of 0.035%): the fill is recorded and
+    /// Fills a resting order at its limit price (or the given one), in part or whole (a taker fee of 0.035%): the fill is recorded and
     /// pushed, with the order's new status (open with the rest, or filled: it leaves). A perpetual's fill is booked into
     /// the wallet's position (the entry price averaged while it grows, kept while it shrinks, the fill's price when it
     /// opens or turns) and into the account value (less the fee, plus the PnL of the part closed), which is pushed.
     /// </summary>
-    public void Fill(long oid, double size, DateTime time)
+    public void Fill(long oid, double size, DateTime time, double? px = null)
     {
         lock (locker)
         {
             var order = orders[oid];
-            double price = double.Parse((string)order["limitPx"], CultureInfo.InvariantCulture), left = double.Parse((string)order["sz"], CultureInfo.InvariantCulture) - size;
+            double price = px ?? double.Parse((string)order["limitPx"], CultureInfo.InvariantCulture), left = double.Parse((string)order["sz"], CultureInfo.InvariantCulture) - size;
             long ms = new DateTimeOffset(time).ToUnixTimeMilliseconds();
             string coin = (string)order["coin"];
             bool perp = perps.Any(p => p.Name == coin);
@@ -245,7 +248,17 @@ public class HyperliquidTestServer : LocalServer
                         continue;
                     }
                     var tif = (string)order["t"]?["limit"]?["tif"];
-                    if (tif == "Ioc")
+                    // The held book's opposite side, levels that the limit crosses taken from the best.
+                    bool buy = (bool)order["b"];
+                    double limit = double.Parse((string)order["p"], CultureInfo.InvariantCulture), size = double.Parse((string)order["s"], CultureInfo.InvariantCulture), filled = 0;
+                    var levels = books.TryGetValue(coin, out var book) ? book[buy ? 1 : 0] : new();
+                    var takes = new List<(double Price, double Size)>();
+                    for (int i = 0; i < levels.Count && filled < size && (buy ? levels[i].Price <= limit : levels[i].Price >= limit); i++)
+                    {
+                        takes.Add((levels[i].Price, Math.Min(levels[i].Size, Math.Round(size - filled, 8))));
+                        filled = Math.Round(filled + takes[i].Size, 8);
+                    }
+                    if (tif == "Ioc" && filled == 0)
                     {
                         statuses.Add(new JsonObject { ["{냻}"] = "Order could not immediately match against any resting orders." });
                         continue;
@@ -253,11 +266,23 @@ public class HyperliquidTestServer : LocalServer
                     var oid = nextOrderId++;
                     orders[oid] = new JsonObject
                     {
-                        ["coin"] = coin, ["side"] = (bool)order["b"] ? "B" : "A", ["limitPx"] = (string)order["p"], ["sz"] = (string)order["s"], ["origSz"] = (string)order["s"],
+                        ["coin"] = coin, ["side"] = buy ? "B" : "A", ["limitPx"] = (string)order["p"], ["sz"] = (string)order["s"], ["origSz"] = (string)order["s"],
                         ["oid"] = oid, ["timestamp"] = nonce, ["orderType"] = "Limit", ["tif"] = tif, ["reduceOnly"] = (bool)order["r"], ["isTrigger"] = false, ["triggerPx"] = "0.0"
                     };
-                    statuses.Add(new JsonObject { ["{냝}"] = new JsonObject { ["{냜}"] = oid } });
-                    PushOrder(orders[oid], "open", nonce);
+                    if (filled == 0)
+                        PushOrder(orders[oid], "open", nonce);
+                    for (int i = 0; i < takes.Count; i++)
+                    {
+                        levels[i] = (levels[i].Price, Math.Round(levels[i].Size - takes[i].Size, 8));
+                        Fill(oid, takes[i].Size, DateTime.UtcNow, takes[i].Price);
+                    }
+                    levels.RemoveAll(l => l.Size <= 0);
+                    if (filled < size && tif != "Ioc")
+                        statuses.Add(new JsonObject { ["{냝}"] = new JsonObject { ["{냜}"] = oid } });
+                    else
+                        statuses.Add(new JsonObject { ["{냂}"] = new JsonObject { ["totalSz"] = N(filled), ["avgPx"] = N(Math.Round(takes.Sum(t => t.Price * t.Size) / filled, 8)), ["{냜}"] = oid } });
+                    if (filled < size && tif == "Ioc" && orders.Remove(oid, out var rest))
+                        PushOrder(rest, "canceled", nonce);
                 }
                 return Json(new JsonObject { ["status"] = "ok", ["{낓}"] = new JsonObject { ["{낻}"] = "order", ["{냇}"] = new JsonObject { ["{냐}"] = statuses } } });
             case "cancel":
@@ -396,6 +421,8 @@ public class HyperliquidTestServer : LocalServer
 
     public void PublishBook(string coin, DateTime time, (double Price, double Size, int Orders)[] bids, (double Price, double Size, int Orders)[] asks)
     {
+        lock (locker)
+            books[coin] = new[] { bids.Select(l => (l.Price, l.Size)).ToList(), asks.Select(l => (l.Price, l.Size)).ToList() };
         JsonArray Side((double Price, double Size, int Orders)[] levels) => new(levels.Select(l => (JsonNode)new JsonObject { ["px"] = N(l.Price), ["sz"] = N(l.Size), ["n"] = l.Orders }).ToArray());
         Publish("l2Book", coin, new JsonObject { ["coin"] = coin, ["time"] = new DateTimeOffset(time).ToUnixTimeMilliseconds(), ["levels"] = new JsonArray(Side(bids), Side(asks)) });
     }

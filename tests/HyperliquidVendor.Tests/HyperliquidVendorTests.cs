@@ -285,6 +285,44 @@ public sealed class HyperliquidVendorTests
     }
 
     [Fact]
+    public void TradingMode_BuysCrossingTheBookFillAtOnce_TheAccountAndPositionFollow()
+    {
+        // Job: an IOC and a GTC limit buy at 25.2 against a book offering 6 at 25.2 both fill at once (fees 0.035%: 0.00882
+        // and 0.01764); fault caught: the exchange refused every IOC and rested every other order.
+        using var server = HyperliquidFixture.CreateServer();
+        server.AddPerpetual("HYPE", 2, 5, 25.2);
+        var trades = new List<Trade>();
+        Action<Trade> onTrade = t => { lock (trades) trades.Add(t); };
+        Core.Instance.TradeAdded += onTrade;
+        var connection = ConnectTrading(server);
+        try
+        {
+            server.PublishBook("HYPE", DateTime.UtcNow, new[] { (25.1, 10d, 1) }, new[] { (25.2, 6d, 2), (25.3, 20d, 3) });
+            foreach (var (quantity, tif) in new[] { (1d, TimeInForce.IOC), (2d, TimeInForce.GTC) })
+            {
+                var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+                {
+                    Symbol = connection.BusinessObjects.GetSymbol("HYPE"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+                    OrderTypeId = OrderType.Limit, Price = 25.2, Quantity = quantity, TimeInForce = tif
+                });
+                Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+            }
+            HyperliquidFixture.WaitFor(() => Core.Instance.GetPositionById("HYPE", connection.Id)?.Quantity == 3
+                && Math.Abs(connection.BusinessObjects.Accounts.Single().Balance - 2499.97354) < 1e-6, "the account and position after the fills");
+            HyperliquidFixture.WaitFor(() => { lock (trades) return trades.Count(t => t.ConnectionId == connection.Id) == 2; }, "the two fills");
+            lock (trades)
+                Assert.All(trades.Where(t => t.ConnectionId == connection.Id), t => Assert.Equal(("HYPE", Side.Buy, 25.2), (t.Symbol.Id, t.Side, t.Price)));
+            Assert.Equal((Side.Buy, 25.2), (Core.Instance.GetPositionById("HYPE", connection.Id).Side, Core.Instance.GetPositionById("HYPE", connection.Id).OpenPrice));
+            Assert.Equal(0, server.OrderCount);
+        }
+        finally
+        {
+            Core.Instance.TradeAdded -= onTrade;
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
     public void TradingMode_ListsTheWalletsSpotBalances()
     {
         // Job: the spot balances of the wallet (the part held by orders reserved) on its crypto account.
