@@ -2,7 +2,8 @@
 // spot.usertrades, spot.balances, futures.orders, futures.usertrades, futures.positions, futures.balances; auth {method, KEY, SIGN} with
 // SIGN = hex(HMAC-SHA512(secret, SignPrefix + channel + SignMiddle + time)), method AuthMethod, the three texts set by
 // the caller as the vendor's own hidden strings give them; futures ones scoped to the user id),
-// the exchange's own fills and cancels of resting orders pushed on them, balance changes, a spot market order's fills (against
+// the exchange's own fills and cancels of resting orders pushed on them, balance changes (a contract fill's fee taken
+// from the USDT futures account), a spot market order's fills (against
 // its pair's held book, else at its last trade; booked into the spot balances), USDT-settled positions kept
 // from the fills, amending resting orders (spot PATCH /spot/orders/{id} one field a call, futures PUT
 // /futures/usdt/orders/{id}), and the REST routes of positions, the account's fills (spot /spot/my_trades, futures
@@ -80,7 +81,7 @@ public sealed partial class GateIOTestServer
         }
     }
 
-    /// <summary>The exchange matches a resting order for an amount at a price: the fill, the order's change and, for a contract, its position.</summary>
+    /// <summary>The exchange matches a resting order for an amount at a price: the fill, the order's change and, for a contract, its position and its fee taken from the futures account.</summary>
     public void Fill(string orderId, double amount, double price)
     {
         var o = orders[orderId];
@@ -98,7 +99,8 @@ public sealed partial class GateIOTestServer
         else
         {
             long size = (o.Side == "sell" ? -1 : 1) * (long)amount;
-            fill = new JsonObject { ["id"] = long.Parse(id), ["create_time"] = ms / 1000, ["create_time_ms"] = ms, ["contract"] = o.Symbol, ["order_id"] = o.Id, ["size"] = size, ["price"] = Num(price), ["role"] = "maker", ["fee"] = Num(Math.Abs(size) * price * 0.0001) };
+            double fee = Math.Abs(size) * price * 0.0001;
+            fill = new JsonObject { ["id"] = long.Parse(id), ["create_time"] = ms / 1000, ["create_time_ms"] = ms, ["contract"] = o.Symbol, ["order_id"] = o.Id, ["size"] = size, ["price"] = Num(price), ["role"] = "maker", ["fee"] = Num(fee) };
             var p = positions.AddOrUpdate(o.Symbol, (size, price), (_, old) =>
             {
                 long next = old.Size + size;
@@ -109,6 +111,7 @@ public sealed partial class GateIOTestServer
             PushOrder(o, null, o.Open ? null : "filled");
             Publish("futures.usertrades", o.Symbol, new JsonArray(fill.DeepClone()));
             Publish("futures.positions", o.Symbol, new JsonArray(Position(o.Symbol, p)));
+            SetFuturesAccount(futuresAccount.Total - fee, futuresAccount.Available - fee, "fee");
         }
 
         fill["market"] = o.Market;
@@ -165,11 +168,12 @@ public sealed partial class GateIOTestServer
         PushOrder(o, "finish", "cancelled");
     }
 
-    /// <summary>Sets the USDT-settled futures account; a change of its total is pushed on futures.balances.</summary>
-    public void SetFuturesAccount(double total, double available)
+    /// <summary>Sets the USDT-settled futures account; its new total and the change are pushed on futures.balances.</summary>
+    public void SetFuturesAccount(double total, double available, string type = "dnw")
     {
+        double change = total - futuresAccount.Total;
         futuresAccount = (total, available);
-        Publish("futures.balances", "", new JsonArray(new JsonObject { ["balance"] = total, ["currency"] = "usdt", ["user"] = UserId, ["time"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), ["type"] = "dnw" }));
+        Publish("futures.balances", "", new JsonArray(new JsonObject { ["balance"] = total, ["change"] = change, ["currency"] = "usdt", ["user"] = UserId, ["time"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), ["type"] = type }));
     }
 
     /// <summary>Amends a resting order: spot PATCH with one of price/amount, futures PUT with price and the size signed as placed.</summary>

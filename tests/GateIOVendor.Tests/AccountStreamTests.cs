@@ -56,6 +56,26 @@ public sealed class AccountStreamTests
         fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
     }
 
+    // Fault: a contract fill reported its fee, but the fee was never taken from the futures account nor pushed on
+    // futures.balances, so the account stayed 2500/2400. Fills of 4 and 6 contracts at 141.4 pay 0.1414 USDT.
+    [Fact]
+    public void FuturesFills_TakeTheirFeeFromTheFuturesAccount()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesPositions, "BTC_USDT") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesBalances, ""), "the user's futures channels");
+        fixture.Server.SetFuturesAccount(2500, 2400);
+        fixture.WaitFor(() => fixture.FuturesAccount.TryGetAssetBalances("USDT", out var usdt) && usdt.TotalBalance == 2500, "the futures balance");
+        var order = Place("BTC_USDT.usdt", Side.Buy, 141.4, 10);
+        fixture.Server.Fill(order.Id, 4, 141.4);
+        fixture.Server.Fill(order.Id, 6, 141.4);
+        fixture.WaitFor(() => fixture.FuturesAccount.TryGetAssetBalances("USDT", out var usdt) && Math.Abs(usdt.TotalBalance - 2499.8586) < 1e-9, "the balance less the fees");
+        fixture.FuturesAccount.TryGetAssetBalances("USDT", out var balance);
+        Assert.Equal(2399.8586, balance.AvailableBalance, 9);
+
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id)?.Quantity == 10, "the position");
+        Core.Instance.ClosePosition(Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id));
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
+    }
+
     // Fault: a spot market order filled on the exchange but nothing was pushed (no trade reached the core) and no fill was
     // booked into the balances; then it filled at the pair's last trade (20), not against the book. It takes the asks
     // from the best: its trades and the new balances come over the stream, and the levels it took are gone from the book.

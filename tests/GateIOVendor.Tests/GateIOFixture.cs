@@ -5,7 +5,7 @@ namespace GateIOVendor.Tests;
 
 /// <summary>
 /// One replacement Gate.io for all tests (BTC_USDT and ETH_USDT, SOL_USDC with a trade (its market orders' price where no book is fed), the BTC_USDT perpetual, the BTC-settled BTC_USD perpetual, minute candles and trades
-/// of BTC_USDT, USDT and BTC spot balances), the part's endpoints pointed at it, the core initialized from the output
+/// of BTC_USDT, USDT and BTC spot balances, the USDT futures account), the part's endpoints pointed at it, the core initialized from the output
 /// folder, and two connected connections: public (Autodetect) and private (Real, keyed).
 /// </summary>
 public sealed class GateIOFixture : IDisposable
@@ -35,6 +35,7 @@ public sealed class GateIOFixture : IDisposable
         Server.AddSpotTrade("SOL_USDC", HistoryStart, 20, 1, "buy");
         Server.SetSpotAccount("USDT", 900, 100);
         Server.SetSpotAccount("BTC", 0.5);
+        Server.SetFuturesAccount(2500, 2400);
 
         APISettingsFactory.RestEndpoint = APISettingsFactory.TestNetRestEndpoint = Server.HttpUrl;
         APISettingsFactory.SpotWebsocketEndpoint = Server.SpotWsUrl;
