@@ -190,7 +190,14 @@ namespace HuobiGlobalFullVendor
             if (parameters.OrderTypeId == OrderType.Limit)
                 body = HuobiPlaceOrderRequest.CreateLimitOrder(symbol, AccountId, parameters.Price, parameters.Quantity, parameters.Side, parameters.TimeInForce);
             else if (parameters.OrderTypeId == OrderType.Market)
-                body = HuobiPlaceOrderRequest.CreateMarketOrder(symbol, AccountId, parameters.Quantity, parameters.Side, parameters.TimeInForce);
+            {
+                // The exchange reads a buy-market's amount as the quote currency to spend: the quantity at the symbol's
+                // ask, rounded to the pair's amount precision, as the part's spot vendor sends it (the quantity without an ask).
+                var amount = parameters.Side == Side.Buy && parameters.Symbol?.Ask is double ask and > 0
+                    ? Math.Round(parameters.Quantity * ask, (int)Math.Round(-Math.Log10(instruments[parameters.SymbolId].LotStep)))
+                    : parameters.Quantity;
+                body = HuobiPlaceOrderRequest.CreateMarketOrder(symbol, AccountId, amount, parameters.Side, parameters.TimeInForce);
+            }
             else
                 return TradingOperationResult.CreateError(id, loc._("Order type is not supported"));
             if (!body.Type.HasValue)

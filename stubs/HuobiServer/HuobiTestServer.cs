@@ -8,7 +8,10 @@
 // /v1/order/matchresults, the orders search /v1/order/orders) needs AccessKeyId,
 // SignatureMethod, SignatureVersion, Timestamp and Signature: the Base64 HMAC-SHA256 with the account's secret of
 // method, host, path and the sorted query joined by SignatureSeparator. Orders are kept and worked: a limit order
-// reserves its funds until cancelled, a market order fills at the last trade price (a match result). WebSockets /ws, /linear-swap-ws,
+// reserves its funds until cancelled; a market order takes the best bid/ask last published for its pair (a buy the ask,
+// spending its amount, which is in the quote currency as the exchange reads a buy-market's; a sell the bid, selling its
+// amount of the base), reducing the level, and where none was published the last trade; each fill is a match result,
+// and what the level can't fill is cancelled. WebSockets /ws, /linear-swap-ws,
 // /swap-ws: a ping on connect, sub/unsub of market.{symbol}.bbo and market.{symbol}.trade.detail with their replies,
 // then what the tests publish. The account side (the spot private stream /ws/v2 and the derivatives' private routes)
 // is in HuobiPrivateServer.cs.
@@ -44,6 +47,7 @@ public sealed partial class HuobiTestServer : LocalServer
     private readonly Dictionary<(string Currency, string Type), double> balances = new();
     private readonly Dictionary<long, JsonObject> orders = new();
     private readonly List<JsonObject> fills = new();
+    private readonly Dictionary<string, (double[] Bid, double[] Ask)> books = new(StringComparer.OrdinalIgnoreCase);
     private long nextOrderId = 5000;
 
     public HuobiTestServer(string apiKey, string secretKey, long accountId = 100009)
@@ -131,9 +135,11 @@ public sealed partial class HuobiTestServer : LocalServer
 
     #region Stream
 
-    /// <summary>Sends a best bid/ask to the streams subscribed to it; the shape is the market's. Returns how many got it.</summary>
+    /// <summary>Sends a best bid/ask to the streams subscribed to it (held as the pair's book); the shape is the market's. Returns how many got it.</summary>
     public int PublishBbo(string symbol, double bid, double bidSize, double ask, double askSize)
     {
+        lock (sync)
+            books[symbol] = (new[] { bid, bidSize }, new[] { ask, askSize });
         var topic = $"market.{symbol}.bbo";
         var ts = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
         return Publish(topic, session => session.Path == "/ws"
@@ -367,31 +373,41 @@ public sealed partial class HuobiTestServer : LocalServer
         var baseCurrency = (string)symbol["base-currency"];
         var quoteCurrency = (string)symbol["quote-currency"];
         double price;
+        double[] level = null;
         if (isLimit)
             price = double.Parse((string)body["price"], CultureInfo.InvariantCulture);
+        else if (books.TryGetValue((string)symbol["symbol"], out var book))
+            price = (level = isBuy ? book.Ask : book.Bid)[0];
         else if (trades.TryGetValue((string)symbol["symbol"], out var list) && list.Count > 0)
             price = list.OrderBy(t => t.Ms).Last().Price;
         else
             return Error("order-market-no-price", "no last price for a market order");
 
-        var (currency, cost) = isBuy ? (quoteCurrency, amount * price) : (baseCurrency, amount);
+        // A buy-market's amount is the quote currency to spend.
+        var (currency, cost) = isBuy ? (quoteCurrency, isLimit ? amount * price : amount) : (baseCurrency, amount);
         if (balances.GetValueOrDefault((currency, "trade")) < cost)
             return Error("account-frozen-balance-insufficient-error", "trade account balance is not enough");
 
         var id = ++nextOrderId;
-        balances[(currency, "trade")] -= cost;
+        // A market order takes what the level holds of the base it asks (all of it at the last trade), reducing the level.
+        var wanted = isBuy ? amount / price : amount;
+        var filled = isLimit ? 0 : Math.Min(wanted, level?[1] ?? wanted);
+        if (level != null)
+            level[1] -= filled;
+        balances[(currency, "trade")] -= isLimit ? cost : isBuy ? filled * price : filled;
         if (isLimit)
             balances[(currency, "frozen")] = balances.GetValueOrDefault((currency, "frozen")) + cost;
         else
         {
-            var (gotCurrency, got) = isBuy ? (baseCurrency, amount) : (quoteCurrency, amount * price);
+            var (gotCurrency, got) = isBuy ? (baseCurrency, filled) : (quoteCurrency, filled * price);
             balances[(gotCurrency, "trade")] = balances.GetValueOrDefault((gotCurrency, "trade")) + got;
-            fills.Add(new JsonObject
-            {
-                ["id"] = id * 10, ["trade-id"] = id * 10 + 1, ["order-id"] = id, ["symbol"] = (string)symbol["symbol"], ["type"] = type,
-                ["price"] = price.ToString(CultureInfo.InvariantCulture), ["filled-amount"] = amount.ToString(CultureInfo.InvariantCulture),
-                ["created-at"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["role"] = "taker"
-            });
+            if (filled > 0)
+                fills.Add(new JsonObject
+                {
+                    ["id"] = id * 10, ["trade-id"] = id * 10 + 1, ["order-id"] = id, ["symbol"] = (string)symbol["symbol"], ["type"] = type,
+                    ["price"] = price.ToString(CultureInfo.InvariantCulture), ["filled-amount"] = filled.ToString(CultureInfo.InvariantCulture),
+                    ["created-at"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["role"] = "taker"
+                });
             PushAccountUpdate(gotCurrency, "order.match");
         }
         PushAccountUpdate(currency, isLimit ? "order.place" : "order.match");
@@ -400,15 +416,21 @@ public sealed partial class HuobiTestServer : LocalServer
         {
             ["id"] = id, ["symbol"] = (string)symbol["symbol"], ["account-id"] = AccountId, ["type"] = type,
             ["amount"] = amount.ToString(CultureInfo.InvariantCulture), ["price"] = price.ToString(CultureInfo.InvariantCulture),
-            ["filled-amount"] = (isLimit ? 0 : amount).ToString(CultureInfo.InvariantCulture),
-            ["created-at"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["state"] = isLimit ? "submitted" : "filled"
+            ["filled-amount"] = filled.ToString(CultureInfo.InvariantCulture),
+            ["created-at"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["state"] = isLimit ? "submitted" : filled < wanted ? "partial-filled" : "filled"
         };
-        if (!isLimit)
+        if (!isLimit && filled > 0)
             PushOrderEvent(orders[id], new JsonObject
             {
-                ["eventType"] = "trade", ["tradePrice"] = price.ToString(CultureInfo.InvariantCulture), ["tradeVolume"] = amount.ToString(CultureInfo.InvariantCulture),
+                ["eventType"] = "trade", ["tradePrice"] = price.ToString(CultureInfo.InvariantCulture), ["tradeVolume"] = filled.ToString(CultureInfo.InvariantCulture),
                 ["tradeId"] = id * 10 + 1, ["tradeTime"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), ["aggressor"] = true
             });
+        // What the level can't fill is cancelled.
+        if (!isLimit && filled < wanted)
+        {
+            orders[id]["state"] = filled > 0 ? "partial-canceled" : "canceled";
+            PushOrderEvent(orders[id], new JsonObject { ["eventType"] = "cancellation", ["lastActTime"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds() });
+        }
         return Ok(JsonValue.Create(id.ToString()));
     }
 

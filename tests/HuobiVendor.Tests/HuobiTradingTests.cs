@@ -316,6 +316,43 @@ public sealed partial class HuobiVendorTests
         }
     }
 
+    // Fault: a spot market buy filled at the last trade (2400.25), not against the published best ask, and its request
+    // carried the base quantity as the amount, which the exchange reads as the quote currency to spend (0.4 USDT). The
+    // platform's Market Buy of 0.4 sends its value at the ask and takes 0.4 of the ask at 2400.5.
+    [Fact]
+    public void SpotMarketBuy_SpendsItsValueAtTheAsk_AndFillsAgainstTheBook()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        fixture.Server.SetBalance("usdt", 1000);
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        var result = connection.Connect();
+        Assert.True(result.Success, result.Message);
+        var symbol = connection.BusinessObjects.GetSymbol("btcusdt");
+        QuoteHandler onQuote = (_, _) => { };
+        symbol.NewQuote += onQuote;
+        try
+        {
+            fixture.Server.PublishTrade("btcusdt", 2400.25, 0.1, "buy");
+            Assert.True(WaitFor(() => fixture.Server.PublishBbo("btcusdt", 2399.5, 1.2, 2400.5, 0.8) == 1 && symbol.Ask == 2400.5));
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = connection.BusinessObjects.Accounts.Single(a => a.Id == fixture.Server.AccountId.ToString()),
+                Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 0.4, TimeInForce = TimeInForce.GTC
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            Assert.True(WaitFor(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId)));
+            var trade = connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
+            Assert.Equal((Side.Buy, 2400.5, 0.4), (trade.Side, trade.Price, Math.Round(trade.Quantity, 9)));
+            Assert.Equal(960.2, double.Parse((string)fixture.Server.Order(long.Parse(placed.OrderId))["amount"], System.Globalization.CultureInfo.InvariantCulture), 6);
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
+            connection.Disconnect();
+            fixture.Server.SetBalance("usdt", 1000);
+        }
+    }
+
     // Job (issue 34, 2): a coin-margined future's market order reports its position to the core at once (no
     // reconnect), and the order that closes it ends it.
     [Fact]

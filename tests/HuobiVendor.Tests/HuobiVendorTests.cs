@@ -157,15 +157,17 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
         try
         {
             var from = DateTime.UtcNow.AddMinutes(-1);
+            fixture.Server.SetBalance("btc", 1);
+            fixture.Server.PublishBbo("btcusdt", 99, 5, 99.5, 5);
             var placed = vendor.PlaceOrder(new PlaceOrderRequestParameters
             {
-                SymbolId = "btcusdt", Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 1, TimeInForce = TimeInForce.GTC, CancellationToken = CancellationToken.None
+                SymbolId = "btcusdt", Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 1, TimeInForce = TimeInForce.GTC, CancellationToken = CancellationToken.None
             });
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
 
             var trade = vendor.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1) }).Single(t => t.OrderId == placed.OrderId);
-            // The market order filled at the last trade price of the pair (99).
-            Assert.Equal((placed.OrderId, "btcusdt", Side.Buy, OrderType.Market, 99d, 1d), (trade.OrderId, trade.SymbolId, trade.Side, trade.OrderTypeId, trade.Price, trade.Quantity));
+            // The market sell filled at the pair's best bid (99).
+            Assert.Equal((placed.OrderId, "btcusdt", Side.Sell, OrderType.Market, 99d, 1d), (trade.OrderId, trade.SymbolId, trade.Side, trade.OrderTypeId, trade.Price, trade.Quantity));
         }
         finally
         {
