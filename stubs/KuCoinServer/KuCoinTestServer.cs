@@ -8,7 +8,8 @@
 // asks from the best, a sell the bids, taking the levels; what the book can't fill is canceled), or at its symbol's last
 // trade where no book was published, as a futures one does; a spot fill is booked into the trade accounts),
 // and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
-// position.change on /contract/position:{symbol}); a changed account row is pushed on /account/balance, a changed futures
+// position.change on /contract/position:{symbol}), whose margin a fill holds out of the futures wallet's available balance
+// (released as the position shrinks; no fee); a changed account row is pushed on /account/balance, a changed futures
 // wallet (GET /api/v1/account-overview?currency=) on /contractAccount/wallet (availableBalance.change, orderMargin.change). Private requests are checked like the exchange does:
 // KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
 // signed with the secret (key version 2).
@@ -33,6 +34,7 @@ public sealed class KuCoinTestServer : LocalServer
         public bool Active { get; set; } = true;
         public double Filled { get; set; }
         public bool Futures { get; init; }
+        public double Leverage { get; init; } = 1;
     }
 
     /// <summary>A futures position: signed contracts and the average entry price.</summary>
@@ -287,7 +289,7 @@ public sealed class KuCoinTestServer : LocalServer
             if (type == "market" && last == null && book.Asks == null)
                 return Fail(400, "400100", "no trade to fill a market order at");
             var order = new OrderRow("o" + Interlocked.Increment(ref nextId), symbol, (string)body["side"], type, price,
-                size, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()) { Futures = futures };
+                size, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()) { Futures = futures, Leverage = futures ? double.Parse(body["leverage"]!.ToString(), CultureInfo.InvariantCulture) : 1 };
             orders[order.Id] = order;
             PushOrderChange(order, "open", "open");
             if (type == "market")
@@ -348,7 +350,7 @@ public sealed class KuCoinTestServer : LocalServer
         if (!order.Active)
             PushOrderChange(order, "filled", "done");
         if (order.Futures)
-            MovePosition(order.Symbol, order.Side == "buy" ? size : -size, price);
+            MovePosition(order.Symbol, order.Side == "buy" ? size : -size, price, order.Leverage);
     }
 
     /// <summary>A market order fills at once against the levels (price, size) given, best first, taking from each what it
@@ -384,7 +386,8 @@ public sealed class KuCoinTestServer : LocalServer
         }
     }
 
-    private void MovePosition(string symbol, double signed, double price)
+    /// <summary>A futures fill moves the position; its margin (value at entry / leverage) is held out of the wallet's available balance, and released as it shrinks.</summary>
+    private void MovePosition(string symbol, double signed, double price, double leverage)
     {
         var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
         var old = positions.GetValueOrDefault(symbol) ?? new PositionRow(symbol, 0, 0, now);
@@ -394,6 +397,12 @@ public sealed class KuCoinTestServer : LocalServer
             : Math.Abs(quantity) > Math.Abs(old.Quantity) ? (old.Quantity * old.EntryPrice + signed * price) / quantity : old.EntryPrice;
         var row = new PositionRow(symbol, quantity, entry, old.Quantity == 0 ? now : old.OpenedAt);
         positions[symbol] = row;
+        ContractRow contract;
+        lock (contracts) contract = contracts.First(c => c.Symbol == symbol);
+        double Margin(PositionRow p) => p.Quantity == 0 ? 0 : Math.Abs(p.Quantity) * (contract.Multiplier < 0 ? -contract.Multiplier / p.EntryPrice : contract.Multiplier * p.EntryPrice) / leverage;
+        var currency = contract.Multiplier < 0 ? contract.Base : contract.Quote;
+        if (wallets.TryGetValue(currency, out var w))
+            SetFuturesAccount(currency, w.Equity, w.Available - Margin(row) + Margin(old), w.OrderMargin, w.Frozen);
         var data = PositionJson(row);
         data["changeReason"] = "positionChange";
         PushPrivate("/contract/position:" + symbol, "position.change", data);

@@ -79,6 +79,37 @@ public sealed class FuturesTradingTests
         }
     }
 
+    // Fault: a futures fill moved only the position; the wallet kept its available balance. A market sell of 4 SOLUSDTM
+    // (0.1 each) at 150.58, leverage 1, holds 60.232 of the 760 available as the position's margin.
+    [Fact]
+    public void FuturesFillHoldsThePositionsMargin_OutOfTheAvailableBalance()
+    {
+        using var server = new KuCoinServer.KuCoinTestServer(KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        server.AddContract("SOLUSDTM", "SOL", "USDT", 0.1, 1, 0.01, 1000000);
+        server.AddTrade("SOLUSDTM", DateTime.UtcNow, 150.58, 1, "buy");
+        server.SetFuturesAccount("USDT", 815, 760, 0, 0);
+        var connection = BehindGuardKuCoinVendor.CreateConnection(string.Empty, server.HttpUrl, KuCoinFixture.ApiKey, KuCoinFixture.Secret, KuCoinFixture.Passphrase);
+        var connected = connection.Connect();
+        Assert.True(connected.Success, connected.Message);
+        try
+        {
+            var account = Assert.IsType<CryptoAccount>(connection.BusinessObjects.Accounts.Single());
+            fixture.WaitFor(() => server.IsSubscribed("/contractAccount/wallet"), "the wallet topic");
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("SOLUSDTM"), Account = account, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 4, TimeInForce = TimeInForce.GTC
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            var usdt = account.Balances.Single(b => b.AssetId == "USDT/contractAccount/wallet");
+            fixture.WaitFor(() => usdt.AvailableBalance != 760, "the wallet change");
+            Assert.Equal(699.768, usdt.AvailableBalance);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     // Error path: the exchange refuses a margin currency's wallet, so the futures connection fails with its message.
     [Fact]
     public void RefusedFuturesWalletFailsTheConnection()
