@@ -722,6 +722,7 @@ Namespace T4Server
                 End If
                 loUpdate.Change = OrderChange.RevisionSuccess
                 loUpdate.Time = Date.Now
+                loUpdate.Unprepared()
                 loMulti.List.Add(loUpdate)
             Next
             SendToAccount(loAccount, poSession, loMulti)
@@ -745,6 +746,7 @@ Namespace T4Server
                 loOrder.Update.Status = OrderStatus.Finished
                 loOrder.Update.WorkingVolume = 0
                 loOrder.Update.Time = Date.Now
+                loOrder.Update.Unprepared()
                 loMulti.List.Add(loOrder.Update)
             Next
             SendToAccount(loAccount, poSession, loMulti)
@@ -793,6 +795,7 @@ Namespace T4Server
             Else
                 loUpdate.Change = OrderChange.Trade
             End If
+            loUpdate.Unprepared()
 
             miNextTradeID += 1
             Dim loTrade As New MsgOrderUpdateTradeD

@@ -165,6 +165,33 @@ Public Class HostServerTests
     End Sub
 
     <Fact>
+    Public Sub RestingOrder_IsRevisedThenPulled()
+        Using loServer = NewServer()
+            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loHost = Connect(Password, loResult)
+            Try
+                Dim loMarket = LoadMarket(loHost, "XCME_Eq ES (M27)")
+                Dim loAccount = loHost.Accounts("ACC1")
+                Dim lbComplete As Boolean = False
+                loAccount.Subscribe(True, Sub(e) lbComplete = True)
+                WaitFor(Function() lbComplete, "the account did not complete")
+                Dim loOrder = loHost.SubmitOrder(loAccount, loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, 130D, Nothing, "rest")
+                WaitFor(Function() loOrder.Change = OrderChange.SubmissionSuccess, "the order did not rest")
+
+                loOrder.Revise(2, 130.25D)
+                WaitFor(Function() loOrder.CurrentVolume = 2 AndAlso loOrder.CurrentLimitPrice = 130.25D, "the order was not revised")
+                Assert.Equal(OrderStatus.Working, loOrder.Status)
+
+                loOrder.Pull()
+                WaitFor(Function() loOrder.Status = OrderStatus.Finished AndAlso loOrder.Change = OrderChange.PullSuccess, "the order was not pulled")
+                Assert.Equal(0, loOrder.WorkingVolume)
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ChartData_GivesMinuteBars()
         Const MarketID As String = "XCME_Eq ES (M27)"
         Using loServer = NewServer()
