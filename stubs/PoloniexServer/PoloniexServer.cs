@@ -112,35 +112,39 @@ public sealed class PoloniexExchange : LocalServer
         Broadcast(pairName, pair.Id, new JArray("t", id.ToString(CultureInfo.InvariantCulture), buy ? 1 : 0, Num(rate), Num(amount), new DateTimeOffset(date).ToUnixTimeSeconds()));
     }
 
+    /// <summary>The rest of the order is matched at its rate.</summary>
+    public void Fill(long orderNumber) => Fill(Orders[orderNumber], Orders[orderNumber].Rate, Orders[orderNumber].Amount);
+
     /// <summary>
-    /// The order is matched in full: the account channel gets the trade and the order's end, a margin order opens or
-    /// changes the pair's position, an exchange order is booked into the exchange wallet's balances (a pair "BTC_ETH"
-    /// trades ETH for BTC; the fee, in BTC, as the trade gives it) and each changed balance is pushed ("b": currency
-    /// id, wallet "e", the change).
+    /// An amount of the order is matched at a rate: the account channel gets the trade and the order's rest or end, a
+    /// margin order opens or changes the pair's position, an exchange order is booked into the exchange wallet's
+    /// balances (a pair "BTC_ETH" trades ETH for BTC; the fee as the trade gives it: a buy's in the bought currency on
+    /// the amount, a sell's in the quote currency on the total) and each changed balance is pushed ("b": currency id,
+    /// wallet "e", the change).
     /// </summary>
-    public void Fill(long orderNumber)
+    private void Fill(ServerOrder order, double rate, double filled)
     {
-        var order = Orders[orderNumber];
         var tradeId = Interlocked.Increment(ref nextTradeId);
-        var total = order.Rate * order.StartingAmount;
+        var total = rate * filled;
         const double feeRate = 0.00125;
-        order.Status = "Filled";
-        order.Amount = 0;
+        var fee = (order.Buy ? filled : total) * feeRate;
+        order.Amount -= filled;
+        if (order.Amount == 0)
+            order.Status = "Filled";
         if (order.Margin)
         {
-            var signed = order.Buy ? order.StartingAmount : -order.StartingAmount;
+            var signed = order.Buy ? filled : -filled;
             var current = Positions.GetValueOrDefault(order.Pair);
             var amount = current.Amount + signed;
-            Positions[order.Pair] = (amount, amount == 0 ? 0 : current.Amount == 0 ? order.Rate : current.BasePrice);
+            Positions[order.Pair] = (amount, amount == 0 ? 0 : current.Amount == 0 ? rate : current.BasePrice);
         }
 
         var changes = new List<JArray>();
         if (!order.Margin)
         {
             var (quote, baseCurrency) = (order.Pair.Split('_')[0], order.Pair.Split('_')[1]);
-            var fee = total * feeRate;
-            changes.Add(Book(baseCurrency, order.Buy ? order.StartingAmount : -order.StartingAmount));
-            changes.Add(Book(quote, order.Buy ? -total - fee : total - fee));
+            changes.Add(Book(baseCurrency, order.Buy ? filled - fee : -filled));
+            changes.Add(Book(quote, order.Buy ? -total : total - fee));
         }
 
         var date = DateTime.UtcNow;
@@ -152,8 +156,8 @@ public sealed class PoloniexExchange : LocalServer
                 ["globalTradeID"] = tradeId,
                 ["tradeID"] = tradeId.ToString(CultureInfo.InvariantCulture),
                 ["date"] = Date(date),
-                ["rate"] = Num(order.Rate),
-                ["amount"] = Num(order.StartingAmount),
+                ["rate"] = Num(rate),
+                ["amount"] = Num(filled),
                 ["total"] = Num(total),
                 ["fee"] = Num(feeRate),
                 ["orderNumber"] = order.Number.ToString(CultureInfo.InvariantCulture),
@@ -164,19 +168,26 @@ public sealed class PoloniexExchange : LocalServer
 
         SendAccount(new[]
         {
-            new JArray("t", tradeId, Num(order.Rate), Num(order.StartingAmount), Num(feeRate), order.Margin ? 2 : 0, order.Number, Num(total * feeRate), Date(date), null, Num(total)),
-            new JArray("o", order.Number, "0.00000000", "f", null)
+            new JArray("t", tradeId, Num(rate), Num(filled), Num(feeRate), order.Margin ? 2 : 0, order.Number, Num(fee), Date(date), null, Num(total)),
+            new JArray("o", order.Number, Num(order.Amount), order.Amount > 0 ? "p" : "f", null)
         }.Concat(changes).ToArray());
     }
 
-    /// <summary>Adds a change to a currency's available balance (its value in BTC follows at the pair's last price) and gives its "b" update.</summary>
+    /// <summary>
+    /// Adds a change to a currency's available balance and gives its "b" update. Its value in BTC follows at the last
+    /// price of its BTC_ pair (BTC_USDT's, as 029 reads it, is USDT per BTC), else at the fed rate.
+    /// </summary>
     private JArray Book(string currency, double change)
     {
         lock (sync)
         {
-            var (available, onOrders, _) = balances.GetValueOrDefault(currency);
+            var (available, onOrders, btcValue) = balances.GetValueOrDefault(currency);
+            var before = available + onOrders;
             available += change;
-            var btcValue = currency == "BTC" ? available + onOrders : (available + onOrders) * (pairs.TryGetValue("BTC_" + currency, out var pair) ? pair.Last : 0);
+            var now = available + onOrders;
+            btcValue = currency == "BTC" ? now
+                : pairs.TryGetValue("BTC_" + currency, out var pair) ? (currency == "USDT" ? now / pair.Last : now * pair.Last)
+                : before == 0 ? 0 : btcValue / before * now;
             balances[currency] = (available, onOrders, btcValue);
         }
 
@@ -352,6 +363,23 @@ public sealed class PoloniexExchange : LocalServer
                 order.StartingAmount = order.Amount;
                 Orders[order.Number] = order;
                 SendAccount(new JArray("n", pair.Id, order.Number, order.Buy ? 1 : 0, Num(order.Rate), Num(order.Amount), Date(order.Date), Num(order.StartingAmount), null));
+                // What crosses the book fills at once: a buy takes the asks at or below its rate from the best, a sell
+                // the bids at or above it, each level reduced; the rest rests.
+                while (order.Amount > 0)
+                {
+                    KeyValuePair<double, double> level;
+                    lock (sync)
+                    {
+                        level = order.Buy ? pair.Asks.FirstOrDefault(l => l.Key <= order.Rate) : pair.Bids.Reverse().FirstOrDefault(l => l.Key >= order.Rate);
+                        if (level.Value == 0)
+                            break;
+                    }
+
+                    var filled = Math.Min(level.Value, order.Amount);
+                    PublishBookChange(pair.Name, !order.Buy, level.Key, level.Value - filled);
+                    Fill(order, level.Key, filled);
+                }
+
                 return Ok(new JObject { ["orderNumber"] = order.Number.ToString(CultureInfo.InvariantCulture), ["resultingTrades"] = new JArray() });
             }
             case "cancelOrder":

@@ -11,8 +11,8 @@ namespace PoloniexVendor.Tests;
 /// signature of the core's and its own file and ends the process when they are not signed, as in this build; it runs
 /// as soon as the core lists the vendor's connection. This vendor does what PoloniexVendor does after the guard, with
 /// the part's own PoloniexClient and conversions (PoloniexExtensions): the keys from the settings, the client's events
-/// turned into the core's messages, symbols, subscriptions, history, accounts, balances and limit orders. The two
-/// URL settings point the client at the replacement exchange.
+/// turned into the core's messages, symbols, subscriptions, history, accounts, balances and orders (a market order
+/// as an aggressive limit). The two URL settings point the client at the replacement exchange.
 /// </summary>
 public sealed class BehindGuardPoloniexVendor : Vendor
 {
@@ -244,6 +244,14 @@ public sealed class BehindGuardPoloniexVendor : Vendor
     {
         if (!tickerById.TryGetValue(request.Symbol.Id, out var ticker))
             return TradingOperationResult.CreateError(request.RequestId, "Symbol does not exist");
+        // As PoloniexVendor.PlaceOrder: a market order goes as a limit at the best quote moved through the book by its spread (10%).
+        if (request.OrderTypeId == OrderType.Market)
+        {
+            if (!client.TryGetQuoteLevel2(ticker, out var quote))
+                return TradingOperationResult.CreateError(request.RequestId, "Current quote is absent");
+            request.Price = request.Side == Side.Buy ? quote.Ask + quote.Ask * 0.1 : quote.Bid - quote.Bid * 0.1;
+        }
+
         var margin = request.Account.Id.ToPoloniexAccountType() == PoloniexAccountType.Margin;
         var order = new PoloniexOrderRequest
         {

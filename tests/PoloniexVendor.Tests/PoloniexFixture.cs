@@ -4,7 +4,7 @@ using TradingPlatform.BusinessLayer;
 namespace PoloniexVendor.Tests;
 
 /// <summary>
-/// One replacement exchange for all tests (BTC, ETH, LTC and USDT; the pairs BTC_ETH, BTC_LTC and BTC_USDT with books,
+/// One replacement exchange for all tests (BTC, ETH, LTC, USDT and SOL; the pairs BTC_ETH, BTC_LTC, BTC_USDT and USDT_SOL with books,
 /// trades and candles; balances), the core initialized from the output folder, and one connected connection whose
 /// settings point the client at the server.
 /// </summary>
@@ -23,6 +23,7 @@ public sealed class PoloniexFixture : IDisposable
         Server.AddCurrency(267, "ETH");
         Server.AddCurrency(125, "LTC");
         Server.AddCurrency(214, "USDT");
+        Server.AddCurrency(300, "SOL");
         var eth = Server.AddPair(148, "BTC_ETH", 0.05);
         eth.Asks[0.0501] = 3;
         eth.Asks[0.0502] = 5;
@@ -37,8 +38,14 @@ public sealed class PoloniexFixture : IDisposable
         ltc.Asks[0.0021] = 10;
         ltc.Bids[0.0019] = 10;
         Server.AddPair(121, "BTC_USDT", 40000);
+        var sol = Server.AddPair(301, "USDT_SOL", 165.275);
+        sol.Asks[165.3] = 1;
+        sol.Asks[165.35] = 5;
+        sol.Bids[165.25] = 3;
         Server.SetBalance("BTC", 1.5, 0.5, 2);
         Server.SetBalance("ETH", 10, 0, 0.5);
+        Server.SetBalance("USDT", 10000, 0, 0.25);
+        Server.SetBalance("SOL", 4, 0, 0.008);
 
         Core.Instance.Initialize();
         Connection = BehindGuardPoloniexVendor.CreateConnection(Server.RestUrl, Server.StreamUrl, ApiKey, Secret);
@@ -48,6 +55,18 @@ public sealed class PoloniexFixture : IDisposable
 
     public void WaitFor(Func<bool> condition, string what)
         => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
+
+    /// <summary>
+    /// Runs what fills exchange orders and waits until the vendor has read the balances again for each "b" pushed (two
+    /// per fill), so that its requests end before the next test's (the exchange refuses a nonce below one it has seen).
+    /// </summary>
+    public void FillAndAwaitBalanceReads(Action fill, int fills)
+    {
+        int Reads() => Server.Commands.ToArray().Count(c => c == "returnCompleteBalances");
+        var before = Reads();
+        fill();
+        WaitFor(() => Reads() >= before + 2 * fills, "the balances read again");
+    }
 
     public void Dispose()
     {

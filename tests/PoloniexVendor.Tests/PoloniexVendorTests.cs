@@ -19,7 +19,7 @@ public sealed class PoloniexVendorTests
         var eth = symbols.Single(s => s.Id == "148");
         Assert.Equal("ETH/BTC", eth.Name);
         Assert.Equal(SymbolType.Crypto, eth.SymbolType);
-        Assert.Equal(3, symbols.Length);
+        Assert.Equal(4, symbols.Length);
         Assert.Contains(fixture.Connection.BusinessObjects.Assets, a => a.Id == "267" && a.Name == "ETH");
 
         var refused = BehindGuardPoloniexVendor.CreateConnection(fixture.Server.RestUrl, fixture.Server.StreamUrl, PoloniexFixture.ApiKey, "other-secret").Connect();
@@ -144,7 +144,7 @@ public sealed class PoloniexVendorTests
         {
             Symbol = eth, Account = margin, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 0.05, Quantity = 3, TimeInForce = TimeInForce.GTC
         });
-        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
         fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
         Assert.True(fixture.Server.Orders[long.Parse(placed.OrderId)].Margin);
 
@@ -177,14 +177,82 @@ public sealed class PoloniexVendorTests
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
             fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
 
-            fixture.Server.Fill(long.Parse(placed.OrderId));
-            // 2 ETH bought for 0.1 BTC and a fee of 0.000125 BTC
-            fixture.WaitFor(() => Holds("267", 12) && Holds("28", 1.399875), "the balances after the fill");
+            fixture.FillAndAwaitBalanceReads(() => fixture.Server.Fill(long.Parse(placed.OrderId)), 1);
+            // 2 ETH bought for 0.1 BTC and a fee of 0.0025 ETH
+            fixture.WaitFor(() => Holds("267", 11.9975) && Holds("28", 1.4), "the balances after the fill");
         }
         finally
         {
             fixture.Server.SetBalance("BTC", 1.5, 0.5, 2);
             fixture.Server.SetBalance("ETH", 10, 0, 0.5);
+        }
+    }
+
+    [Fact]
+    public void MarketBuy_FillsAtOnceAgainstTheHeldBook()
+    {
+        // Job (issue, A): the platform's market order goes as an aggressive limit; the stand-in fills it against its book
+        // at once, from the best ask (1 at 165.3, then 1 of the 5 at 165.35), not at the order's rate.
+        var sol = fixture.Connection.BusinessObjects.GetSymbol("301");
+        Quote quote = null;
+        Level2Quote ask = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        Level2Handler onLevel2 = (_, l2, _) => ask = l2?.PriceType == QuotePriceType.Ask ? l2 : ask;
+        sol.NewQuote += onQuote;
+        sol.NewLevel2 += onLevel2;
+        try
+        {
+            fixture.WaitFor(() => quote?.Ask == 165.3, "the SOL quote");
+            TradingOperationResult placed = null;
+            fixture.FillAndAwaitBalanceReads(() => placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = sol, Account = fixture.Connection.BusinessObjects.GetAccount("EXCHANGE"), Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 2,
+                TimeInForce = TimeInForce.GTC
+            }), 2);
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            fixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Count(t => t.OrderId == placed.OrderId) == 2
+                && Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the two fills and the order's end");
+
+            var trades = fixture.Connection.BusinessObjects.Trades.Where(t => t.OrderId == placed.OrderId).OrderBy(t => t.Price).ToArray();
+            Assert.Equal(new[] { (165.3, 1d), (165.35, 1d) }, trades.Select(t => (t.Price, t.Quantity)));
+            fixture.WaitFor(() => quote.Ask == 165.35 && ask?.Price == 165.35 && ask.Size == 4, "the book's asks taken and reduced");
+        }
+        finally
+        {
+            sol.NewQuote -= onQuote;
+            sol.NewLevel2 -= onLevel2;
+            fixture.Server.SetBalance("USDT", 10000, 0, 0.25);
+            fixture.Server.SetBalance("SOL", 4, 0, 0.008);
+        }
+    }
+
+    [Fact]
+    public void BuyFill_BalancesAgreeWithTheTradesFee_BtcValueKeepsItsFedRate()
+    {
+        // Job (issue, B): 2 SOL bought at 165.275 with 10000 USDT and 4 SOL: the trade's fee is 0.0025 SOL, so USDT
+        // 9669.45 and SOL 5.9975; SOL has no BTC_ pair and keeps its fed rate (0.002 BTC), USDT is 1/40000 BTC.
+        var exchange = Assert.IsType<CryptoAccount>(fixture.Connection.BusinessObjects.GetAccount("EXCHANGE"));
+        bool Holds(string asset, double available, double inBtc) => exchange.TryGetAssetBalances(asset, out var b)
+            && Math.Abs(b.AvailableBalance - available) < 1e-9 && Math.Abs(b.TotalInBTC - inBtc) < 1e-9;
+        try
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Connection.BusinessObjects.GetSymbol("301"), Account = exchange, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 165.275,
+                Quantity = 2, TimeInForce = TimeInForce.GTC
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
+
+            fixture.FillAndAwaitBalanceReads(() => fixture.Server.Fill(long.Parse(placed.OrderId)), 1);
+            fixture.WaitFor(() => Holds("214", 9669.45, 0.24173625) && Holds("300", 5.9975, 0.011995), "the balances after the fill");
+            var fee = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId).Fee;
+            Assert.Equal(("300", 0.0025), (fee.AssetID, Math.Round(fee.Value, 9)));
+        }
+        finally
+        {
+            fixture.Server.SetBalance("USDT", 10000, 0, 0.25);
+            fixture.Server.SetBalance("SOL", 4, 0, 0.008);
         }
     }
 }
