@@ -31,13 +31,16 @@ Public Class HostServerTests
         Return loServer
     End Function
 
-    ''' <summary>Creates the Host as 001's Connect does and waits for its login response.</summary>
-    Private Shared Function Connect(psPassword As String, ByRef poResult As LoginResponseEventArgs) As Host
+    ''' <summary>Creates the Host as 001's Connect does and waits for its login response, or the master user's result
+    ''' (the Host logs in from its constructor: on a loaded machine the response can come before the handler is added).</summary>
+    Private Shared Function Connect(psPassword As String, ByRef poResult As LoginResult) As Host
         Dim loResponse As LoginResponseEventArgs = Nothing
         Dim loHost As New Host(APIServerType.APIServerTypeDemo, "T4Tests", AppLicense, Firm, Username, psPassword)
         AddHandler loHost.LoginResponse, Sub(e) If loResponse Is Nothing Then loResponse = e
-        WaitFor(Function() loResponse IsNot Nothing, "no login response")
-        poResult = loResponse
+        WaitFor(Function() loResponse IsNot Nothing OrElse loHost.MasterUser.LoginResult <> LoginResult.NotLoggedIn, "no login response")
+        loHost.EnterLock() ' the response is handled under the Host's lock: taken, its handling is done
+        loHost.ExitLock()
+        poResult = If(loResponse IsNot Nothing, loResponse.Result, loHost.MasterUser.LoginResult)
         Return loHost
     End Function
 
@@ -60,10 +63,10 @@ Public Class HostServerTests
     <Fact>
     Public Sub WrongPassword_IsRefused()
         Using loServer = NewServer()
-            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loResult As LoginResult
             Dim loHost = Connect("wrong", loResult)
             Try
-                Assert.Equal(LoginResult.Failed, loResult.Result)
+                Assert.Equal(LoginResult.Failed, loResult)
                 Assert.Equal(0, loHost.Accounts.Count)
             Finally
                 loHost.Dispose()
@@ -74,10 +77,10 @@ Public Class HostServerTests
     <Fact>
     Public Sub Login_ListsFedAccountsExchangesAndMarkets()
         Using loServer = NewServer()
-            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loResult As LoginResult
             Dim loHost = Connect(Password, loResult)
             Try
-                Assert.Equal(LoginResult.Success, loResult.Result)
+                Assert.Equal(LoginResult.Success, loResult)
                 Assert.Equal({"ACC1"}, loHost.Accounts.Cast(Of Account)().Select(Function(a) a.AccountID).ToArray())
                 Dim loExchange = Assert.Single(loHost.MarketData.Exchanges)
                 Assert.Equal("CME Equity", loExchange.Description)
@@ -99,10 +102,10 @@ Public Class HostServerTests
     Public Sub SubscribedMarket_GetsDepthAndTrades()
         Const MarketID As String = "XCME_Eq ES (M27)"
         Using loServer = NewServer()
-            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loResult As LoginResult
             Dim loHost = Connect(Password, loResult)
             Try
-                Assert.Equal(LoginResult.Success, loResult.Result)
+                Assert.Equal(LoginResult.Success, loResult)
                 Dim loMarket = LoadMarket(loHost, MarketID)
                 Dim loDepth As MarketDepth = Nothing
                 Dim loTrades As New Concurrent.ConcurrentQueue(Of MarketTrade)
@@ -132,10 +135,10 @@ Public Class HostServerTests
     Public Sub MarketOrder_FillsAgainstDepth_AndGivesAPositionWithPnL()
         Const MarketID As String = "XCME_Eq ES (M27)"
         Using loServer = NewServer()
-            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loResult As LoginResult
             Dim loHost = Connect(Password, loResult)
             Try
-                Assert.Equal(LoginResult.Success, loResult.Result)
+                Assert.Equal(LoginResult.Success, loResult)
                 Dim loMarket = LoadMarket(loHost, MarketID)
                 Dim loAccount = loHost.Accounts("ACC1")
                 Dim lbComplete As Boolean = False
@@ -167,7 +170,7 @@ Public Class HostServerTests
     <Fact>
     Public Sub RestingOrder_IsRevisedThenPulled()
         Using loServer = NewServer()
-            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loResult As LoginResult
             Dim loHost = Connect(Password, loResult)
             Try
                 Dim loMarket = LoadMarket(loHost, "XCME_Eq ES (M27)")
@@ -202,10 +205,10 @@ Public Class HostServerTests
             loServer.AddTrade(MarketID, ldt0.AddSeconds(50), 4499.5D, 1, BidOffer.Bid)
             loServer.AddTrade(MarketID, ldt0.AddSeconds(55), 4500.5D, 3, BidOffer.Offer)
             loServer.AddTrade(MarketID, ldt0.AddSeconds(70), 4502D, 2, BidOffer.Offer)
-            Dim loResult As LoginResponseEventArgs = Nothing
+            Dim loResult As LoginResult
             Dim loHost = Connect(Password, loResult)
             Try
-                Assert.Equal(LoginResult.Success, loResult.Result)
+                Assert.Equal(LoginResult.Success, loResult)
                 Dim loMarket = LoadMarket(loHost, MarketID)
                 Dim loRequest As IChartDataRequest = Nothing
                 loMarket.BeginRequestChartData(ldtDay, ldtDay, ChartDataType.TimeMinutes, Sub(r) loRequest = r)
