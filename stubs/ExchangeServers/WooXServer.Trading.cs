@@ -3,10 +3,10 @@
 // signed (headers x-api-key, x-api-timestamp, x-api-signature = HMAC-SHA256 hex of the query or the JSON body, '|' and
 // the timestamp, with the key's secret); the stream authenticates the same way (of '|' and the timestamp) and pushes
 // the subscribed topics. The server keeps one account's balances: a resting order reserves what it may spend, a fill
-// (a market order at once, a resting one when the test fills it) moves the balances (spot) or the position and margin
-// (perpetuals), takes the taker fee, is recorded as a trade (the trade history's rows in the exchange's snake-case keys)
-// and reported on the stream (executionreport, balance, position); a cancel releases the reserve. The paths are the
-// vendor's own (markers), given in WooXProtocol.
+// (a market order at once, against the held book's levels from the best, else at the last price; a resting one when the
+// test fills it) moves the balances (spot) or the position and margin (perpetuals), takes the taker fee, is recorded as
+// a trade (the trade history's rows in the exchange's snake-case keys) and reported on the stream (executionreport,
+// balance, position); a cancel releases the reserve. The paths are the vendor's own (markers), given in WooXProtocol.
 using System.Globalization;
 using System.Net;
 using System.Text.Json.Nodes;
@@ -83,7 +83,7 @@ public partial class WooXServer
             return balances.GetValueOrDefault(token);
     }
 
-    /// <summary>The symbol's last price: market orders fill at it, the tickers show it.</summary>
+    /// <summary>The symbol's last price: market orders fill at it where no book was fed, the tickers show it.</summary>
     public void SetPrice(string symbol, double price)
     {
         lock (locker)
@@ -105,7 +105,7 @@ public partial class WooXServer
         {
             var order = orders[orderId];
             Release(order);
-            Execute(order, order.Price);
+            Execute(order, order.Price, order.Quantity);
         }
     }
 
@@ -229,14 +229,33 @@ public partial class WooXServer
             return Ok(new JsonObject { ["orderId"] = order.Id });
         }
 
+        // a market order takes the held book's levels from the best (a buy the asks, a sell the bids) up to its quantity (or
+        // its quote amount), reducing them; where no book was fed it fills whole at the last price
+        var fills = new List<(double Price, double Quantity)>();
+        (double[][] Asks, double[][] Bids, long Ts)? left = null;
         if (type == "MARKET")
         {
-            if (!prices.TryGetValue(symbol, out var last))
-                return Error(400, "no market price for " + symbol);
             var amount = (double?)body["amount"];
-            if (amount.HasValue)
-                order.Quantity = quantity = amount.Value / last;
-            order.Price = price = last;
+            if (books.TryGetValue(symbol, out var book))
+            {
+                var buy = side == "BUY";
+                var levels = (buy ? book.Asks.OrderBy(l => l[0]) : book.Bids.OrderByDescending(l => l[0])).Where(l => l[1] > 0).Select(l => (double[])l.Clone()).ToList();
+                for (var rest = amount ?? quantity; rest > 0 && levels.Count > 0;)
+                {
+                    var want = amount.HasValue ? rest / levels[0][0] : rest;
+                    fills.Add((levels[0][0], Math.Min(want, levels[0][1])));
+                    rest = want > levels[0][1] ? rest - (amount.HasValue ? levels[0][1] * levels[0][0] : levels[0][1]) : 0;
+                    if ((levels[0][1] -= fills[^1].Quantity) <= 0)
+                        levels.RemoveAt(0);
+                }
+                left = buy ? (levels.ToArray(), book.Bids, book.Ts) : (book.Asks, levels.ToArray(), book.Ts);
+            }
+            else if (prices.TryGetValue(symbol, out var last))
+                fills.Add((last, amount.HasValue ? amount.Value / last : quantity));
+            else
+                return Error(400, "no market price for " + symbol);
+            order.Quantity = quantity = fills.Sum(f => f.Quantity);
+            order.Price = price = fills.Sum(f => f.Price * f.Quantity) / quantity;
         }
         if (quantity <= 0 || price <= 0)
             return Error(400, "invalid quantity or price");
@@ -248,7 +267,13 @@ public partial class WooXServer
         orders[order.Id] = order;
         PushPrivate("executionreport", OrderJson(order));
         if (type == "MARKET")
-            Execute(order, price);
+        {
+            if (left.HasValue)
+                books[symbol] = left.Value;
+            foreach (var (fillPrice, fillQuantity) in fills)
+                Execute(order, fillPrice, fillQuantity);
+            PushBbo(symbol);
+        }
         else
         {
             order.Reserved = need;
@@ -297,48 +322,48 @@ public partial class WooXServer
         PushBalances();
     }
 
-    /// <summary>Fills the order whole at the price: balances or position, the fee (taker rate in basis points, in the quote asset), the trade and its reports.</summary>
-    private void Execute(ServerOrder order, double price)
+    /// <summary>Fills the quantity of the order at the price: balances or position, the fee (taker rate in basis points, in the quote asset), the trade and its reports.</summary>
+    private void Execute(ServerOrder order, double price, double quantity)
     {
         var (baseAsset, quoteAsset) = Assets(order.Symbol);
-        var notional = order.Quantity * price;
+        var notional = quantity * price;
         var perpetual = IsPerpetual(order.Symbol);
         var fee = notional * (double)account[perpetual ? "futuresTakerFeeRate" : "takerFeeRate"] / 10000;
         var sign = order.Side == "BUY" ? 1 : -1;
         if (perpetual)
         {
             var (holding, average) = positions.GetValueOrDefault(order.Symbol);
-            var newHolding = holding + sign * order.Quantity;
+            var newHolding = holding + sign * quantity;
             double realized = 0;
             if (holding != 0 && Math.Sign(holding) != sign)
-                realized = Math.Min(Math.Abs(holding), order.Quantity) * (price - average) * Math.Sign(holding);
+                realized = Math.Min(Math.Abs(holding), quantity) * (price - average) * Math.Sign(holding);
             var newAverage = newHolding == 0 ? 0 : Math.Sign(newHolding) == Math.Sign(holding) && Math.Abs(newHolding) < Math.Abs(holding) ? average
                 : Math.Sign(newHolding) != Math.Sign(holding) && holding != 0 ? price
-                : (Math.Abs(holding) * average + order.Quantity * price) / Math.Abs(newHolding);
+                : (Math.Abs(holding) * average + quantity * price) / Math.Abs(newHolding);
             positions[order.Symbol] = (newHolding, newAverage);
             Move(quoteAsset, realized - fee);
             PushPrivate("position", PositionJson(order.Symbol));
         }
         else
         {
-            Move(baseAsset, sign * order.Quantity);
+            Move(baseAsset, sign * quantity);
             Move(quoteAsset, -sign * notional - fee);
         }
-        order.Executed = order.Quantity;
-        order.AveragePrice = price;
-        order.Status = "FILLED";
+        order.Executed += quantity;
+        order.AveragePrice += (price - order.AveragePrice) * (quantity / order.Executed);
+        order.Status = order.Executed < order.Quantity ? "PARTIAL_FILLED" : "FILLED";
         order.Time = Millis(DateTime.UtcNow);
         var report = OrderJson(order);
         report["tradeId"] = (nextId++).ToString(CultureInfo.InvariantCulture);
         report["executedPrice"] = price;
-        report["executedQuantity"] = order.Quantity;
+        report["executedQuantity"] = quantity;
         report["fee"] = fee;
         report["feeAsset"] = quoteAsset;
         // a trade history row in the exchange's keys (its time in Unix seconds with their fraction)
         executions.Add(new JsonObject
         {
             ["id"] = (string)report["tradeId"], ["symbol"] = order.Symbol, ["order_id"] = order.Id, ["side"] = order.Side,
-            ["executed_price"] = price, ["executed_quantity"] = order.Quantity, ["order_tag"] = order.Tag, ["fee"] = fee, ["fee_asset"] = quoteAsset,
+            ["executed_price"] = price, ["executed_quantity"] = quantity, ["order_tag"] = order.Tag, ["fee"] = fee, ["fee_asset"] = quoteAsset,
             ["executed_timestamp"] = order.Time / 1000.0
         });
         PushPrivate("executionreport", report);

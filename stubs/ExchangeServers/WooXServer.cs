@@ -5,8 +5,8 @@
 // the history answers are pages ({"rows":[...],"meta":{"total","records_per_page","current_page"}}) of the held
 // trades (klines are aggregated from them per the requested type). The stream answers ping with pong, keeps each
 // session's subscribed topics, answers the order book request with the held book, pushes the held book's best bid and
-// offer (bbo) when the book is set, and pushes what the tests publish (trades, tickers, book updates) to the sessions
-// subscribed to the topic.
+// offer (bbo) when the book is set or taken by a market order and to a new subscriber of the bbo topic, and pushes what
+// the tests publish (trades, tickers, book updates) to the sessions subscribed to the topic.
 using System.Globalization;
 using System.Net;
 using System.Text.Json.Nodes;
@@ -101,9 +101,19 @@ public partial class WooXServer : LocalServer
     {
         lock (locker)
             books[symbol] = (asks, bids, ts);
-        var ask = asks.Where(l => l[1] > 0).MinBy(l => l[0]);
-        var bid = bids.Where(l => l[1] > 0).MaxBy(l => l[0]);
-        Publish(symbol, protocol.QuoteTopic, new JsonObject { ["symbol"] = symbol, ["ask"] = ask?[0], ["askSize"] = ask?[1], ["bid"] = bid?[0], ["bidSize"] = bid?[1] });
+        PushBbo(symbol);
+    }
+
+    /// <summary>Pushes the held book's best bid and offer on the quote (bbo) topic to the session given, else to its subscribers.</summary>
+    private void PushBbo(string symbol, WebSocketSession to = null)
+    {
+        (double[][] Asks, double[][] Bids, long Ts) book;
+        lock (locker)
+            if (!books.TryGetValue(symbol, out book))
+                return;
+        var ask = book.Asks.Where(l => l[1] > 0).MinBy(l => l[0]);
+        var bid = book.Bids.Where(l => l[1] > 0).MaxBy(l => l[0]);
+        Publish(symbol, protocol.QuoteTopic, new JsonObject { ["symbol"] = symbol, ["ask"] = ask?[0], ["askSize"] = ask?[1], ["bid"] = bid?[0], ["bidSize"] = bid?[1] }, to);
     }
 
     public int SubscribersOf(string symbol, string topic)
@@ -118,11 +128,11 @@ public partial class WooXServer : LocalServer
     public void PublishBookUpdate(string symbol, long prevTs, long ts, double[][] asks, double[][] bids)
         => Publish(symbol, protocol.OrderBookTopic, new JsonObject { ["symbol"] = symbol, ["prevTs"] = prevTs, ["ts"] = ts, ["asks"] = Levels(asks), ["bids"] = Levels(bids) });
 
-    private void Publish(string symbol, string topic, JsonObject data)
+    private void Publish(string symbol, string topic, JsonObject data, WebSocketSession to = null)
     {
         var name = symbol + protocol.TopicSeparator + topic;
         var text = new JsonObject { ["topic"] = name, [protocol.TimestampKey] = Millis(DateTime.UtcNow), [protocol.DataKey] = data }.ToJsonString();
-        foreach (var session in Sessions.Where(s => Topics(s).Contains(name)))
+        foreach (var session in to != null ? new[] { to } : Sessions.Where(s => Topics(s).Contains(name)))
             session.Send(text);
     }
 
@@ -242,6 +252,10 @@ public partial class WooXServer : LocalServer
                     Topics(session).Remove(topic);
             }
             session.Send(new JsonObject { [protocol.IdKey] = message[protocol.IdKey]?.DeepClone(), ["event"] = eventName, ["success"] = true }.ToJsonString());
+            // a new quote subscriber gets the held best bid and offer at once (the exchange pushes it continuously)
+            var quoteSuffix = protocol.TopicSeparator + protocol.QuoteTopic;
+            if (eventName == protocol.SubscribeEvent && topic.EndsWith(quoteSuffix, StringComparison.Ordinal))
+                PushBbo(topic[..^quoteSuffix.Length], session);
             return;
         }
         if (eventName == protocol.RequestEvent)

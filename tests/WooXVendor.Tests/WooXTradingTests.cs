@@ -166,6 +166,40 @@ public sealed class WooXTradingTests
         }
     }
 
+    // a symbol watched after its book was set gets the held best bid and offer (it got none until the book was set again:
+    // the buy was refused), and the market buy fills at the ask, not at the last trade. On a market address of its own
+    // (the connections of one address share the stream of the first, which reads only the topics that one subscribed).
+    [Fact]
+    public void QuoteSubscribedAfterTheBook_GetsTheBbo_AndAMarketBuyFillsAtTheAsk()
+    {
+        fixture.Server.SetBook(WooXFixture.Spot, new[] { new[] { 2501.0, 1 } }, new[] { new[] { 2499.0, 1 } }, 5000);
+        fixture.Server.SetPrice(WooXFixture.Spot, 2500);
+        var connection = fixture.CreateConnection("app-bbo", "key-1", "secret-1", marketPath: "/ws/stream/bbo");
+        Assert.True(connection.Connect().Success);
+        var spot = connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
+        QuoteHandler onQuote = (_, _) => { };
+        spot.NewQuote += onQuote;
+        try
+        {
+            WooXFixture.WaitFor(() => spot.Ask == 2501 && spot.Bid == 2499, "the held bbo");
+            var from = DateTime.UtcNow.AddMinutes(-1);
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = spot, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = Market, Quantity = 0.1,
+                TimeInForce = TimeInForce.IOC
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+            var trade = Assert.Single(Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = from, To = DateTime.UtcNow.AddMinutes(1) }, connection.Id), t => t.OrderId == placed.OrderId);
+            Assert.Equal((Side.Buy, 2501d), (trade.Side, trade.Price));
+            Assert.Equal(0.1, trade.Quantity, 9);
+        }
+        finally
+        {
+            spot.NewQuote -= onQuote;
+            connection.Disconnect();
+        }
+    }
+
     [Fact]
     public void MarketOrderOnPerpetual_OpensPosition_ThenClosed()
     {
@@ -224,7 +258,8 @@ public sealed class WooXTradingTests
     public void TradesHistory_HoldsTheAccountsFills()
     {
         WaitForStream();
-        fixture.Server.SetPrice(WooXFixture.Spot, 120);
+        // (the sell takes the book's best bid)
+        fixture.Server.SetBook(WooXFixture.Spot, new[] { new[] { 121.0, 1 } }, new[] { new[] { 120.0, 1 } }, 6000);
         var spot = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
         var from = DateTime.UtcNow.AddMinutes(-1);
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
