@@ -125,12 +125,12 @@ public sealed class WooXTradingTests
     }
 
     // the symbol's bid/ask follow the exchange's best bid and offer (bbo) over the stream; a spot market buy goes out as
-    // its quantity at the ask (refused without an ask) and fills. On a connection of its own (an application id of its
-    // own, so its market stream listener is its own).
+    // its quantity at the ask (refused without an ask) and fills. On a market address of its own (the connections of one
+    // address share the stream of the first, which reads only the topics that one subscribed).
     [Fact]
     public void SpotSymbolsQuotesFollowTheBbo_AndAMarketBuyFills()
     {
-        var connection = fixture.CreateConnection("app-quotes", "key-1", "secret-1");
+        var connection = fixture.CreateConnection("app-quotes", "key-1", "secret-1", marketPath: "/ws/stream/quotes");
         Assert.True(connection.Connect().Success);
         var spot = connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
         Quote quote = null;
