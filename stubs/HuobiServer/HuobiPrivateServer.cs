@@ -8,10 +8,11 @@
 // amount after the change, with the change type). The derivative markets' signed
 // private routes (POST, JSON body) under /api/v1/contract_, /linear-swap-api/v1/swap_ and /swap-api/v1/swap_:
 // account_info, position_info, openorders, order, cancel, hisorders and matchresults (paged, over the last create_date
-// days; a filled order is one fill). Margin accounts per coin (futures) or per contract (swaps) hold a balance; a
-// limit order freezes its margin and rests; an "opponent" (market) order fills at the contract's last trade price into
-// a long or short position; a close order reduces the position and books its profit; the leverage must be the held
-// position's.
+// days; a filled or partly filled order is one fill). Margin accounts per coin (futures) or per contract (swaps) hold
+// a balance; a limit order freezes its margin and rests; an "opponent" (market) order fills against the best bid/ask
+// last published for the contract (a buy the ask, a sell the bid), reducing the level, what it can't fill cancelled
+// (where none was published: all at the last trade), into a long or short position; a close order reduces the
+// position and books its profit; the leverage must be the held position's.
 // The vendor's code names some of these through the part's hidden-string accessors, which return markers made from
 // their names ("{낭낟}", "{SignatureMethodValue}"...). As with SignatureSeparator, the server answers them too: the
 // marker routes of the linear swaps (all seven) and the coin-margined swaps (open orders, place, cancel, histories), the
@@ -327,12 +328,12 @@ public sealed partial class HuobiTestServer
             case "hisorders":
                 return Ok(HistoryPage(market, body, "orders", o => o.DeepClone()));
             case "matchresults":
-                // A filled order's one fill, at its price (the server takes no fee).
-                return Ok(HistoryPage(market, body, "trades", o => (int)o["status"] == 6 ? new JsonObject
+                // A filled (or partly filled) order's one fill, at its price (the server takes no fee).
+                return Ok(HistoryPage(market, body, "trades", o => (double)o["trade_volume"] > 0 ? new JsonObject
                 {
                     ["trade_id"] = (long)o["order_id"], ["match_id"] = (long)o["order_id"], ["order_id"] = (long)o["order_id"], ["order_id_str"] = (string)o["order_id_str"],
                     ["contract_code"] = (string)o["contract_code"], ["direction"] = (string)o["direction"], ["offset"] = (string)o["offset"],
-                    ["trade_volume"] = (double)o["volume"], ["trade_price"] = (double)o["price"], ["trade_fee"] = 0,
+                    ["trade_volume"] = (double)o["trade_volume"], ["trade_price"] = (double)o["price"], ["trade_fee"] = 0,
                     ["fee_asset"] = market == "linear" ? "USDT" : (string)o["symbol"], ["role"] = "taker", ["created_at"] = (long)o["created_at"]
                 } : null));
             case "order":
@@ -380,8 +381,11 @@ public sealed partial class HuobiTestServer
             return DerivativeError(1045, "Unable to switch leverage due to open positions.");
 
         double price;
+        double[] level = null;
         if (priceType == "limit")
             price = Number(body["price"]) ?? 0;
+        else if (books.TryGetValue(code, out var book))
+            price = (level = direction == "buy" ? book.Ask : book.Bid)[0];
         else if (trades.TryGetValue(code, out var list) && list.Count > 0)
             price = list.OrderBy(t => t.Ms).Last().Price;
         else
@@ -401,30 +405,34 @@ public sealed partial class HuobiTestServer
             return DerivativeError(1048, "Insufficient close amount available.");
 
         var id = ++nextOrderId;
+        // An opponent order takes what the level holds (all of it at the last trade), reducing the level; the rest is cancelled.
+        var filled = priceType == "limit" ? 0 : Math.Min(volume, level?[1] ?? volume);
+        if (level != null)
+            level[1] -= filled;
         derivativeOrders[id] = new JsonObject
         {
             ["market"] = market, ["symbol"] = (string)contract["symbol"], ["contract_code"] = code, ["order_id"] = id, ["order_id_str"] = id.ToString(),
-            ["price"] = price, ["volume"] = volume, ["trade_volume"] = priceType == "limit" ? 0 : volume, ["direction"] = direction, ["offset"] = offset,
-            ["lever_rate"] = lever, ["order_price_type"] = priceType, ["status"] = priceType == "limit" ? 3 : 6,
+            ["price"] = price, ["volume"] = volume, ["trade_volume"] = filled, ["direction"] = direction, ["offset"] = offset,
+            ["lever_rate"] = lever, ["order_price_type"] = priceType, ["status"] = priceType == "limit" ? 3 : filled == volume ? 6 : filled > 0 ? 5 : 7,
             ["created_at"] = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()
         };
-        if (priceType == "opponent")
+        if (filled > 0)
         {
             if (offset == "open")
             {
                 var position = positions.GetValueOrDefault((market, code, direction));
-                positions[(market, code, direction)] = (position.Volume + volume, (position.Cost * position.Volume + price * volume) / (position.Volume + volume), lever);
+                positions[(market, code, direction)] = (position.Volume + filled, (position.Cost * position.Volume + price * filled) / (position.Volume + filled), lever);
             }
             else
             {
                 var position = positions[(market, code, positionSide)];
-                var size = volume * (double)contract["contract_size"];
+                var size = filled * (double)contract["contract_size"];
                 var sign = positionSide == "buy" ? 1 : -1;
                 margins[(market, key)] += sign * (market == "linear" ? (price - position.Cost) * size : size * (1 / position.Cost - 1 / price));
-                if (position.Volume == volume)
+                if (position.Volume == filled)
                     positions.Remove((market, code, positionSide));
                 else
-                    positions[(market, code, positionSide)] = (position.Volume - volume, position.Cost, position.Lever);
+                    positions[(market, code, positionSide)] = (position.Volume - filled, position.Cost, position.Lever);
             }
         }
         return Ok(new JsonObject { ["order_id"] = id, ["order_id_str"] = id.ToString() });

@@ -72,6 +72,32 @@ public sealed partial class HuobiVendorTests
         }
     }
 
+    // Fault: a contract's market order (the exchange's "opponent" price) filled at the last trade (100), not against
+    // the best bid/ask the server published for it: a buy of 6 takes the 5 the ask holds at 101, a sell the bid at 99.
+    [Fact]
+    public void Derivatives_MarketOrders_FillAgainstThePublishedBidAndAsk()
+    {
+        fixture.Server.SetMargin("inverse", "BTC-USD", 1000);
+        var (vendor, messages) = Connected(BuildReverse(ordersHistory: false));
+        try
+        {
+            fixture.Server.AddTrade("BTC-USD", DateTime.UtcNow, 100, 1);
+            vendor.SubscribeSymbol(new SubscribeQuotesParameters("BTC-USD", SubscribeQuoteType.Quote));
+            Assert.True(WaitFor(() => fixture.Server.PublishBbo("BTC-USD", 99, 10, 101, 5) == 1 && messages.OfType<Quote>().Any(q => q.Ask == 101)));
+            Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(Order("BTC-USD", Side.Buy, OrderType.Market, 6)).Status);
+            Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(Order("BTC-USD", Side.Sell, OrderType.Market, 2)).Status);
+            Assert.Equal(new[] { (Side.Buy, 5d, 101d), (Side.Sell, 2d, 99d) },
+                vendor.GetPositions(CancellationToken.None).OrderBy(p => p.Side).Select(p => (p.Side, p.Quantity, p.OpenPrice)));
+        }
+        finally
+        {
+            fixture.Server.PublishBbo("BTC-USD", 99, 10, 101, 10);
+            foreach (var position in vendor.GetPositions(CancellationToken.None))
+                vendor.ClosePosition(new ClosePositionRequestParameters { PositionId = position.PositionId, CancellationToken = CancellationToken.None });
+            vendor.Disconnect();
+        }
+    }
+
     [Fact]
     public void SpotStream_FillsAndExchangeCancels_ReachTheCore()
     {
@@ -178,7 +204,8 @@ public sealed partial class HuobiVendorTests
         try
         {
             var placed = Enumerable.Range(0, 51).Select(_ => vendor.PlaceOrder(Order("BTC-USD", Side.Buy, OrderType.Limit, 1, 50)).OrderId).ToList();
-            Assert.Equal(placed.OrderBy(id => id), vendor.GetOrdersHistory(LastMinutes()).Select(o => o.OrderId).OrderBy(id => id));
+            // (The contract's market orders of another test may be in the minute's history too.)
+            Assert.Subset(vendor.GetOrdersHistory(LastMinutes()).Select(o => o.OrderId).ToHashSet(), placed.ToHashSet());
             Assert.Empty(without.GetOrdersHistory(LastMinutes()));
         }
         finally
