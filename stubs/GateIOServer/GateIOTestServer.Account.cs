@@ -2,9 +2,9 @@
 // spot.usertrades, spot.balances, futures.orders, futures.usertrades, futures.positions, futures.balances; auth {method, KEY, SIGN} with
 // SIGN = hex(HMAC-SHA512(secret, SignPrefix + channel + SignMiddle + time)), method AuthMethod, the three texts set by
 // the caller as the vendor's own hidden strings give them; futures ones scoped to the user id),
-// the exchange's own fills and cancels of resting orders pushed on them, balance changes (a contract fill's fee taken
-// from the USDT futures account), a spot market order's fills (against
-// its pair's held book, else at its last trade; booked into the spot balances), USDT-settled positions kept
+// the exchange's own fills and cancels of resting orders pushed on them, balance changes (a spot fill booked into the
+// spot balances; a contract fill's fee, and the profit or loss of the position part it closes, into the USDT futures
+// account), a spot market order's fills (against its pair's held book, else at its last trade), USDT-settled positions kept
 // from the fills, amending resting orders (spot PATCH /spot/orders/{id} one field a call, futures PUT
 // /futures/usdt/orders/{id}), and the REST routes of positions, the account's fills (spot /spot/my_trades, futures
 // /futures/usdt/my_trades_timerange) and finished orders (spot /spot/orders?status=finished, futures
@@ -81,7 +81,9 @@ public sealed partial class GateIOTestServer
         }
     }
 
-    /// <summary>The exchange matches a resting order for an amount at a price: the fill, the order's change and, for a contract, its position and its fee taken from the futures account.</summary>
+    /// <summary>The exchange matches a resting order for an amount at a price: the fill, the order's change and, for a spot pair, the fill
+    /// booked into the spot balances (the cost and the fee, in the quote currency as the fill says, against the base amount; the
+    /// two changed balances pushed), for a contract its position, the closed part's profit or loss and its fee booked into the futures account.</summary>
     public void Fill(string orderId, double amount, double price)
     {
         var o = orders[orderId];
@@ -95,12 +97,20 @@ public sealed partial class GateIOTestServer
             fill = new JsonObject { ["id"] = long.Parse(id), ["user_id"] = long.Parse(UserId), ["order_id"] = o.Id, ["currency_pair"] = o.Symbol, ["create_time_ms"] = Num(ms), ["side"] = o.Side, ["role"] = "maker", ["amount"] = Num(amount), ["price"] = Num(price), ["fee"] = Num(amount * price * 0.001), ["fee_currency"] = o.Symbol.Split('_')[1] };
             PushOrder(o, o.Open ? "update" : "finish", o.Open ? null : "filled");
             Publish("spot.usertrades", o.Symbol, new JsonArray(fill.DeepClone()));
+            double sign = o.Side == "buy" ? 1 : -1;
+            Book(o.Symbol.Split('_')[0], sign * amount);
+            Book(o.Symbol.Split('_')[1], -sign * amount * price - amount * price * 0.001);
         }
         else
         {
             long size = (o.Side == "sell" ? -1 : 1) * (long)amount;
             double fee = Math.Abs(size) * price * 0.0001;
             fill = new JsonObject { ["id"] = long.Parse(id), ["create_time"] = ms / 1000, ["create_time_ms"] = ms, ["contract"] = o.Symbol, ["order_id"] = o.Id, ["size"] = size, ["price"] = Num(price), ["role"] = "maker", ["fee"] = Num(fee) };
+            var held = positions.GetValueOrDefault(o.Symbol);
+            double multiplier;
+            lock (contracts) multiplier = double.Parse((string)contracts.First(c => c.Settle == "usdt" && (string)c.Contract["name"] == o.Symbol).Contract["quanto_multiplier"], CultureInfo.InvariantCulture);
+            // The part of the position a fill against it closes realises its profit or loss from the entry.
+            double pnl = Math.Sign(size) == -Math.Sign(held.Size) ? Math.Min(Math.Abs(size), Math.Abs(held.Size)) * Math.Sign(held.Size) * (price - held.Entry) * multiplier : 0;
             var p = positions.AddOrUpdate(o.Symbol, (size, price), (_, old) =>
             {
                 long next = old.Size + size;
@@ -111,6 +121,8 @@ public sealed partial class GateIOTestServer
             PushOrder(o, null, o.Open ? null : "filled");
             Publish("futures.usertrades", o.Symbol, new JsonArray(fill.DeepClone()));
             Publish("futures.positions", o.Symbol, new JsonArray(Position(o.Symbol, p)));
+            if (pnl != 0)
+                SetFuturesAccount(futuresAccount.Total + pnl, futuresAccount.Available + pnl, "pnl");
             SetFuturesAccount(futuresAccount.Total - fee, futuresAccount.Available - fee, "fee");
         }
 
@@ -120,8 +132,7 @@ public sealed partial class GateIOTestServer
 
     /// <summary>A spot market order's fills: where the pair has a held book, a buy takes its asks from the best and a sell its
     /// bids, each level at its price up to the order's amount (the levels taken reduced, a rest the book can't fill cancelled
-    /// as an ioc order's is); else the whole amount at the last trade. Pushed as any fill, then booked into the spot balances
-    /// (the cost and the fee, in the quote currency as the fill says, against the base amount) and the two changed balances pushed.</summary>
+    /// as an ioc order's is); else the whole amount at the last trade. Pushed and booked as any fill.</summary>
     private void FillSpotMarket(OrderRow o, double lastPrice)
     {
         var taken = new List<(double Price, double Amount)>();
@@ -148,10 +159,6 @@ public sealed partial class GateIOTestServer
             o.Open = false;
             PushOrder(o, "finish", "ioc");
         }
-        string[] currencies = o.Symbol.Split('_');
-        double sign = o.Side == "buy" ? 1 : -1, value = taken.Sum(t => t.Amount * t.Price);
-        Book(currencies[0], sign * taken.Sum(t => t.Amount));
-        Book(currencies[1], -sign * value - value * 0.001);
     }
 
     private void Book(string currency, double change)

@@ -32,6 +32,20 @@ public sealed class AccountStreamTests
         Assert.Equal(0, fixture.Server.RejectedSubscriptions);
     }
 
+    // Fault: the exchange's fill of a resting spot order was pushed but not booked: the balances stayed as they were.
+    // Selling 0.4 of 1 ETH at 2000 leaves 0.6 ETH and brings 800 USDT less the 0.1 % fee.
+    [Fact]
+    public void SpotLimitFill_IsBookedIntoTheBalances()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotUserTrades, "ETH_USDT") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotBalances, ""), "the signed channels");
+        fixture.Server.SetSpotAccount("ETH", 1);
+        fixture.Server.SetSpotAccount("USDT", 900, 100);
+        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("ETH", out var eth) && eth.TotalBalance == 1 && fixture.SpotAccount.TryGetAssetBalances("USDT", out var usdt) && usdt.TotalBalance == 1000, "the balances");
+        fixture.Server.Fill(Place("ETH_USDT", Side.Sell, 2000, 0.4).Id, 0.4, 2000);
+        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("USDT", out var usdt) && Math.Abs(usdt.AvailableBalance - 1699.2) < 1e-9, "the USDT balance after the fill");
+        fixture.WaitFor(() => fixture.SpotAccount.TryGetAssetBalances("ETH", out var eth) && Math.Abs(eth.TotalBalance - 0.6) < 1e-9, "the ETH balance after the fill");
+    }
+
     [Fact]
     public void FuturesFills_OpenAPositionAndAreInTheTradeHistory()
     {
@@ -53,6 +67,22 @@ public sealed class AccountStreamTests
         // Selling it all closes the position.
         var close = Place("BTC_USDT.usdt", Side.Sell, 41000, 4);
         fixture.Server.Fill(close.Id, 4, 41000);
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
+    }
+
+    // Fault: reducing a contract position booked no realised profit into the futures account. A short of 10 BTC_USDT
+    // (multiplier 0.0001) at 40000, 4 bought back at 30000, gains 4 x 10000 x 0.0001 = 4 USDT: 2500 - 40 - 12 in fees + 4.
+    [Fact]
+    public void ReducingAContractPosition_BooksItsProfitIntoTheFuturesAccount()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesPositions, "BTC_USDT") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesBalances, ""), "the user's futures channels");
+        fixture.Server.SetFuturesAccount(2500, 2400);
+        fixture.Server.Fill(Place("BTC_USDT.usdt", Side.Sell, 40000, 10).Id, 10, 40000);
+        fixture.Server.Fill(Place("BTC_USDT.usdt", Side.Buy, 30000, 4).Id, 4, 30000);
+        fixture.WaitFor(() => fixture.FuturesAccount.TryGetAssetBalances("USDT", out var usdt) && Math.Abs(usdt.TotalBalance - 2452) < 1e-9, "the balance with the profit");
+
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id)?.Quantity == 6, "the rest of the position");
+        Core.Instance.ClosePosition(Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id));
         fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
     }
 
@@ -148,12 +178,13 @@ public sealed class AccountStreamTests
     public void BalancePushes_UpdateTheSpotAndFuturesAccounts()
     {
         fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.SpotBalances, "") && fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesBalances, ""), "the balance channels");
+        double spotUsdt = fixture.SpotAccount.Balances.Single(b => b.AssetId == "USDT").TotalBalance;
         fixture.Server.SetSpotAccount("BTC", 0.75, 0.25);
         fixture.Server.SetFuturesAccount(500, 500);
         fixture.WaitFor(() => fixture.SpotAccount.Balances.Any(b => b.AssetId == "BTC" && b.TotalBalance == 1), "the spot balance");
         fixture.WaitFor(() => fixture.FuturesAccount.Balances.Any(b => b.AssetId == "USDT" && b.TotalBalance == 500), "the futures balance");
         Assert.Equal((0.75, 0.25), fixture.SpotAccount.Balances.Where(b => b.AssetId == "BTC").Select(b => (b.AvailableBalance, b.ReservedBalance)).Single());
         // The futures push does not touch the spot account's USDT.
-        Assert.Equal(1000, fixture.SpotAccount.Balances.Single(b => b.AssetId == "USDT").TotalBalance);
+        Assert.Equal(spotUsdt, fixture.SpotAccount.Balances.Single(b => b.AssetId == "USDT").TotalBalance);
     }
 }

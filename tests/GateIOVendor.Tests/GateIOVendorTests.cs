@@ -114,7 +114,8 @@ public sealed class GateIOVendorTests
     {
         int rejectedBefore = fixture.Server.RejectedSignatures;
         var usdt = fixture.SpotAccount.Balances.Single(b => b.AssetId == "USDT");
-        Assert.Equal((1000d, 900d, 100d), (usdt.TotalBalance, usdt.AvailableBalance, usdt.ReservedBalance));
+        // 900 available, 100 locked (other tests' spot fills move the available part).
+        Assert.Equal((100d, 100d), (usdt.TotalBalance - usdt.AvailableBalance, usdt.ReservedBalance));
 
         var eth = fixture.Private.BusinessObjects.GetSymbol("ETH_USDT");
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
