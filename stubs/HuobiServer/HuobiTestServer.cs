@@ -142,7 +142,10 @@ public sealed partial class HuobiTestServer : LocalServer
             books[symbol] = (new[] { bid, bidSize }, new[] { ask, askSize });
         var topic = $"market.{symbol}.bbo";
         var ts = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
-        return Publish(topic, session => session.Path == "/ws"
+        bool spot;
+        lock (sync)
+            spot = spotSymbols.Any(s => (string)s["symbol"] == symbol);
+        return Publish(topic, _ => spot
             ? new JsonObject { ["symbol"] = symbol, ["quoteTime"] = ts, ["bid"] = bid, ["bidSize"] = bidSize, ["ask"] = ask, ["askSize"] = askSize }
             : new JsonObject { ["ts"] = ts, ["bid"] = new JsonArray(bid, bidSize), ["ask"] = new JsonArray(ask, askSize) });
     }

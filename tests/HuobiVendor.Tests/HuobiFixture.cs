@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace HuobiVendor.Tests;
 
 /// <summary>
-/// The replacement exchange (spot BTC/USDT and an offline pair, a BTC quarterly future, the BTC-USDT linear and
+/// The replacement exchange (spot BTC/USDT and an offline pair, two BTC quarterly futures, the BTC-USDT linear and
 /// BTC-USD inverse swaps, trades for candles, a spot account) and the URI builders' hosts pointed at it. Build*
 /// create the composites HuobiGlobalVendor.Connect creates in simple and advanced mode, from the same builders.
 /// </summary>
@@ -26,6 +26,7 @@ public sealed class HuobiFixture : IDisposable
         Server.AddSpotSymbol("btcusdt", "btc", "usdt", 2, 6, 0.0001);
         Server.AddSpotSymbol("oldusdt", "old", "usdt", 4, 2, 1, state: "offline");
         Server.AddContract("futures", "BTC", "BTC240628", 100, 0.01, deliveryDate: "20240628");
+        Server.AddContract("futures", "BTC", "BTC240927", 100, 0.01, deliveryDate: "20240927");
         Server.AddContract("linear", "BTC", "BTC-USDT", 0.001, 0.1, tradePartition: "USDT");
         Server.AddContract("inverse", "BTC", "BTC-USD", 100, 0.1);
         foreach (var symbol in new[] { "btcusdt", "BTC-USDT" })

@@ -31,7 +31,7 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
         try
         {
             var symbols = vendor.GetSymbols(CancellationToken.None).ToDictionary(s => s.Id);
-            Assert.Equal(new[] { "BTC-USD", "BTC-USDT", "BTC240628", "btcusdt" }, symbols.Keys.OrderBy(k => k, StringComparer.Ordinal));
+            Assert.Equal(new[] { "BTC-USD", "BTC-USDT", "BTC240628", "BTC240927", "btcusdt" }, symbols.Keys.OrderBy(k => k, StringComparer.Ordinal));
             Assert.Equal(SymbolType.Crypto, symbols["btcusdt"].SymbolType);
             Assert.Equal(0.01, symbols["btcusdt"].TickSize, 10);
             Assert.Equal(SymbolType.Futures, symbols["BTC240628"].SymbolType);
@@ -73,6 +73,29 @@ public sealed partial class HuobiVendorTests : IClassFixture<HuobiFixture>
         finally
         {
             vendor.Disconnect();
+        }
+    }
+
+    // Fault: the futures market's stream has the spot path (/ws), so a contract's bbo went out in the spot shape and
+    // the futures connector (reading "ts" and [price, size] pairs) pushed no quote. (A contract no other test trades:
+    // the bbo stays held, and a market order would fill against it.)
+    [Fact]
+    public void FuturesQuote_ReachesTheCoresSymbol()
+    {
+        fixture.Server.SignatureSeparator = Separator;
+        var connection = BehindGuardHuobiVendor.CreateConnection();
+        Assert.True(connection.Connect().Success);
+        var symbol = connection.BusinessObjects.GetSymbol("BTC240927");
+        QuoteHandler onQuote = (_, _) => { };
+        symbol.NewQuote += onQuote;
+        try
+        {
+            Assert.True(WaitFor(() => fixture.Server.PublishBbo("BTC240927", 99.5, 7, 100.5, 8) == 1 && symbol.Bid == 99.5 && symbol.Ask == 100.5));
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
+            connection.Disconnect();
         }
     }
 
