@@ -6,10 +6,10 @@
 // pushed (orderChange: open on placing, match/filled on fills, canceled on a cancel by the client or the exchange; a
 // spot market order fills at once against the book last published on /spotMarket/level2Depth5:{symbol} (a buy walks the
 // asks from the best, a sell the bids, taking the levels; what the book can't fill is canceled), or at its symbol's last
-// trade where no book was published, as a futures one does; a spot fill is booked into the trade accounts),
+// trade where no book was published, as a futures one does); a spot fill (a market one's or Fill's) is booked into the trade accounts,
 // and, for futures orders (on a contract, with leverage), the positions they make (GET /api/v1/positions and
 // position.change on /contract/position:{symbol}), whose margin a fill holds out of the futures wallet's available balance
-// (released as the position shrinks; no fee); a changed account row is pushed on /account/balance, a changed futures
+// (released as the position shrinks, the closed part's realised P&L booked into the wallet's equity and available balance; no fee); a changed account row is pushed on /account/balance, a changed futures
 // wallet (GET /api/v1/account-overview?currency=) on /contractAccount/wallet (availableBalance.change, orderMargin.change). Private requests are checked like the exchange does:
 // KC-API-KEY, KC-API-SIGN = base64(HMAC-SHA256(secret, timestamp + method + path?query + body)), KC-API-PASSPHRASE
 // signed with the secret (key version 2).
@@ -334,7 +334,8 @@ public sealed class KuCoinTestServer : LocalServer
         ["size"] = Num(o.Size), ["dealSize"] = "0", ["isActive"] = o.Active, ["createdAt"] = o.CreatedAt
     };
 
-    /// <summary>The exchange matches an active order (wholly or in part) at a price: the account's private feed gets the match, and "filled" when nothing remains.</summary>
+    /// <summary>The exchange matches an active order (wholly or in part) at a price: the account's private feed gets the match, and "filled" when nothing remains;
+    /// a futures fill moves the position, a spot one is booked into the trade accounts (the base size against its value in the quote currency), whose changes are pushed.</summary>
     public void Fill(string orderId, double price, double size)
     {
         var order = orders[orderId];
@@ -350,7 +351,19 @@ public sealed class KuCoinTestServer : LocalServer
         if (!order.Active)
             PushOrderChange(order, "filled", "done");
         if (order.Futures)
+        {
             MovePosition(order.Symbol, order.Side == "buy" ? size : -size, price, order.Leverage);
+            return;
+        }
+
+        SymbolRow symbol;
+        lock (symbols) symbol = symbols.First(s => s.Symbol == order.Symbol);
+        double sign = order.Side == "buy" ? 1 : -1;
+        foreach (var (currency, change) in new[] { (symbol.Base, sign * size), (symbol.Quote, -sign * size * price) })
+        {
+            var (balance, holds) = accounts.GetValueOrDefault((currency, "trade"));
+            SetAccount(currency, "trade", balance + change, holds, "setted");
+        }
     }
 
     /// <summary>A market order fills at once against the levels (price, size) given, best first, taking from each what it
@@ -363,30 +376,14 @@ public sealed class KuCoinTestServer : LocalServer
                 var (price, size) = (levels[0][0], Math.Min(levels[0][1], order.Size - order.Filled));
                 if ((levels[0][1] -= size) <= 0)
                     levels.RemoveAt(0);
-                FillMarket(order, price, size);
+                Fill(order.Id, price, size);
             }
         if (order.Active)
             CancelAtExchange(order.Id);
     }
 
-    /// <summary>A market order's fill at a price; a spot one is booked into the trade accounts (the
-    /// base size against its value in the quote currency), whose changes are pushed.</summary>
-    private void FillMarket(OrderRow order, double price, double size)
-    {
-        Fill(order.Id, price, size);
-        if (order.Futures)
-            return;
-        SymbolRow symbol;
-        lock (symbols) symbol = symbols.First(s => s.Symbol == order.Symbol);
-        double sign = order.Side == "buy" ? 1 : -1;
-        foreach (var (currency, change) in new[] { (symbol.Base, sign * size), (symbol.Quote, -sign * size * price) })
-        {
-            var (balance, holds) = accounts.GetValueOrDefault((currency, "trade"));
-            SetAccount(currency, "trade", balance + change, holds, "setted");
-        }
-    }
-
-    /// <summary>A futures fill moves the position; its margin (value at entry / leverage) is held out of the wallet's available balance, and released as it shrinks.</summary>
+    /// <summary>A futures fill moves the position; its margin (value at entry / leverage) is held out of the wallet's available balance, and released as it shrinks,
+    /// the closed part's realised P&amp;L booked into the wallet's equity and available balance.</summary>
     private void MovePosition(string symbol, double signed, double price, double leverage)
     {
         var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
@@ -401,8 +398,11 @@ public sealed class KuCoinTestServer : LocalServer
         lock (contracts) contract = contracts.First(c => c.Symbol == symbol);
         double Margin(PositionRow p) => p.Quantity == 0 ? 0 : Math.Abs(p.Quantity) * (contract.Multiplier < 0 ? -contract.Multiplier / p.EntryPrice : contract.Multiplier * p.EntryPrice) / leverage;
         var currency = contract.Multiplier < 0 ? contract.Base : contract.Quote;
+        // The part closed (signed as the old position) realises its P&L at the fill price, in the margin currency.
+        var closed = Math.Sign(signed) == -Math.Sign(old.Quantity) ? Math.Sign(old.Quantity) * Math.Min(Math.Abs(signed), Math.Abs(old.Quantity)) : 0;
+        var pnl = closed == 0 ? 0 : closed * (contract.Multiplier < 0 ? -contract.Multiplier * (1 / old.EntryPrice - 1 / price) : contract.Multiplier * (price - old.EntryPrice));
         if (wallets.TryGetValue(currency, out var w))
-            SetFuturesAccount(currency, w.Equity, w.Available - Margin(row) + Margin(old), w.OrderMargin, w.Frozen);
+            SetFuturesAccount(currency, w.Equity + pnl, w.Available - Margin(row) + Margin(old) + pnl, w.OrderMargin, w.Frozen);
         var data = PositionJson(row);
         data["changeReason"] = "positionChange";
         PushPrivate("/contract/position:" + symbol, "position.change", data);

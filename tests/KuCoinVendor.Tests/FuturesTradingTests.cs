@@ -32,6 +32,8 @@ public sealed class FuturesTradingTests
                 return Core.Instance.GetOrderById(placed.OrderId, connection.Id);
             }
 
+            var wallet = Assert.IsType<CryptoAccount>(account).Balances.Single(b => b.AssetId == "USDT/contractAccount/wallet");
+            var available = wallet.AvailableBalance;
             var buy = Place(Side.Buy, 40000);
             fixture.Server.Fill(buy.Id, 40000, 3);
             fixture.WaitFor(() => connection.BusinessObjects.Positions.Any(), "the position");
@@ -46,6 +48,8 @@ public sealed class FuturesTradingTests
             sell = Place(Side.Sell, 41000);
             fixture.Server.Fill(sell.Id, 41000, 3);
             fixture.WaitFor(() => !connection.BusinessObjects.Positions.Any(), "the position to close");
+            // Fault: closing released the margin but booked no profit: 3 contracts of 0.001 from 40000 to 41000 make 3 USDT.
+            fixture.WaitFor(() => wallet.AvailableBalance == available + 3, "the closed trade's profit in the wallet");
         }
         finally
         {

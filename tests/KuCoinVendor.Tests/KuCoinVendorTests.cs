@@ -107,7 +107,10 @@ public sealed class KuCoinVendorTests
         var balances = fixture.Private.Vendor.GetCryptoAssetBalances(CancellationToken.None);
         var btcBalance = balances.Single(b => b.AssetId == "BTC");
         Assert.Equal((0.5, 0.4, 0.1), (btcBalance.TotalBalance, btcBalance.AvailableBalance, btcBalance.ReservedBalance));
-        Assert.Equal(1000, balances.Single(b => b.AssetId == "USDT").TotalBalance); // the funding ("main") account is not a trade balance
+        // The funding ("main") account is not a trade balance; the trade account is set anew, as other tests' spot fills are booked into it.
+        fixture.WaitFor(() => fixture.Server.IsSubscribed("/account/balance"), "the balance topic");
+        fixture.Server.SetAccount("USDT", "trade", 1000);
+        fixture.WaitFor(() => fixture.Private.Vendor.GetCryptoAssetBalances(CancellationToken.None).Single(b => b.AssetId == "USDT").TotalBalance == 1000, "the USDT trade balance alone");
 
         var account = fixture.Private.BusinessObjects.Accounts.Single();
         var btc = fixture.Private.BusinessObjects.GetSymbol("BTC-USDT");

@@ -34,10 +34,15 @@ public sealed class PrivateOrderFeedTests
         Core.Instance.OrderRemoved += onRemoved;
         try
         {
-            fixture.WaitFor(() => fixture.Server.IsSubscribed("/spotMarket/tradeOrders"), "the private order topic");
+            fixture.WaitFor(() => fixture.Server.IsSubscribed("/spotMarket/tradeOrders") && fixture.Server.IsSubscribed("/account/balance"), "the private topics");
+            var balances = Assert.IsType<CryptoAccount>(fixture.Private.BusinessObjects.Accounts.Single()).Balances;
+            double Total(string asset) => balances.FirstOrDefault(b => b.AssetId == asset)?.TotalBalance ?? 0;
+            var (eth, usdt) = (Total("ETH"), Total("USDT"));
             var order = Place(2);
             fixture.Server.Fill(order.Id, 2100.5, 0.5);
             fixture.WaitFor(() => order.FilledQuantity == 0.5 && trades.Any(t => t.OrderId == order.Id), "the partial fill");
+            // Fault: the exchange's fill of a resting limit order was not booked into the trade accounts.
+            fixture.WaitFor(() => Total("ETH") == eth - 0.5 && Total("USDT") == usdt + 1050.25, "the fill in the balances");
             var trade = trades.Single(t => t.OrderId == order.Id);
             Assert.Equal((2100.5, 0.5, Side.Sell, "ETH-USDT"), (trade.Price, trade.Quantity, trade.Side, trade.Symbol?.Id));
             Assert.Equal(OrderStatus.PartiallyFilled, order.Status);
