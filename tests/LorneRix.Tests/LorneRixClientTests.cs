@@ -87,17 +87,19 @@ public sealed class LorneRixClientTests
             client.Subscribe((ValvatixSymbol s, MarketDataSessionStanding st, DateTime time) => { lock (highLows) highLows.Add(st); });
             client.OnMarketDataNoChange();
 
+            // The broker sends the book once, on the first subscription: the quote comes from the next book (subscribed
+            // together, the book could come before the quote type was added, and no quote followed).
             client.Subscribe(symbol, SubscribeQuoteType.Level2);
+            BrokerFixture.WaitFor(() => snapshots.Count > 0, "the book snapshot");
+            Assert.Equal(2, snapshots[0].Bids.Count);
             client.Subscribe(symbol, SubscribeQuoteType.Quote);
             client.Subscribe(symbol, SubscribeQuoteType.Last);
-            BrokerFixture.WaitFor(() => snapshots.Count > 0 && quotes.Count > 0, "the book snapshot");
-            Assert.Equal(2, snapshots[0].Bids.Count);
-            var first = quotes.First();
-            Assert.Equal((5000.00, 3d, 5000.25, 2d), (first.Bid, first.BidSize, first.Ask, first.AskSize));
 
             Assert.True(fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5000.25m, 1) }, new[] { (5000.50m, 6) }) > 0);
-            BrokerFixture.WaitFor(() => updates.Count > 0, "a book update");
+            BrokerFixture.WaitFor(() => updates.Count > 0 && quotes.Count > 0, "a book update");
             Assert.Equal(5000.25m, ValvatixConverters.ToDecimal(updates[0].Bids[0].Price));
+            var first = quotes.First();
+            Assert.Equal((5000.25, 1d, 5000.50, 6d), (first.Bid, first.BidSize, first.Ask, first.AskSize));
 
             fixture.Server.PublishTrade(BrokerFixture.Es, 5000.50m, 4, BidOffer.Offer);
             BrokerFixture.WaitFor(() => trades.Count > 0, "a trade");
