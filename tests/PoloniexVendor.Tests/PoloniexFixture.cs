@@ -56,18 +56,6 @@ public sealed class PoloniexFixture : IDisposable
     public void WaitFor(Func<bool> condition, string what)
         => Assert.True(SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(60)), "Timed out waiting for " + what);
 
-    /// <summary>
-    /// Runs what fills exchange orders and waits until the vendor has read the balances again for each "b" pushed (two
-    /// per fill), so that its requests end before the next test's (the exchange refuses a nonce below one it has seen).
-    /// </summary>
-    public void FillAndAwaitBalanceReads(Action fill, int fills)
-    {
-        int Reads() => Server.Commands.ToArray().Count(c => c == "returnCompleteBalances");
-        var before = Reads();
-        fill();
-        WaitFor(() => Reads() >= before + 2 * fills, "the balances read again");
-    }
-
     public void Dispose()
     {
         Connection.Disconnect();

@@ -177,7 +177,7 @@ public sealed class PoloniexVendorTests
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
             fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
 
-            fixture.FillAndAwaitBalanceReads(() => fixture.Server.Fill(long.Parse(placed.OrderId)), 1);
+            fixture.Server.Fill(long.Parse(placed.OrderId));
             // 2 ETH bought for 0.1 BTC and a fee of 0.0025 ETH
             fixture.WaitFor(() => Holds("267", 11.9975) && Holds("28", 1.4), "the balances after the fill");
         }
@@ -185,6 +185,36 @@ public sealed class PoloniexVendorTests
         {
             fixture.Server.SetBalance("BTC", 1.5, 0.5, 2);
             fixture.Server.SetBalance("ETH", 10, 0, 0.5);
+        }
+    }
+
+    [Fact]
+    public void OrdersPlacedWhileAFillsBalancesAreReadAgain_AreTaken()
+    {
+        // Job: after a fill's balance messages ("b") the vendor reads the balances again in the background; an order
+        // placed meanwhile is signed with a nonce in turn with those reads (the exchange takes a key's nonces only rising).
+        var exchange = fixture.Connection.BusinessObjects.GetAccount("EXCHANGE");
+        int Reads() => fixture.Server.Commands.ToArray().Count(c => c == "returnCompleteBalances");
+        try
+        {
+            for (var i = 0; i < 20; i++)
+            {
+                var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+                {
+                    Symbol = fixture.Connection.BusinessObjects.GetSymbol("301"), Account = exchange, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 100,
+                    Quantity = 0.1, TimeInForce = TimeInForce.GTC
+                });
+                Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+                var reads = Reads();
+                fixture.Server.Fill(long.Parse(placed.OrderId));
+                // the next order goes while the fill's second balance message is being read
+                fixture.WaitFor(() => Reads() > reads, "the balances read again");
+            }
+        }
+        finally
+        {
+            fixture.Server.SetBalance("USDT", 10000, 0, 0.25);
+            fixture.Server.SetBalance("SOL", 4, 0, 0.008);
         }
     }
 
@@ -203,12 +233,11 @@ public sealed class PoloniexVendorTests
         try
         {
             fixture.WaitFor(() => quote?.Ask == 165.3, "the SOL quote");
-            TradingOperationResult placed = null;
-            fixture.FillAndAwaitBalanceReads(() => placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
             {
                 Symbol = sol, Account = fixture.Connection.BusinessObjects.GetAccount("EXCHANGE"), Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 2,
                 TimeInForce = TimeInForce.GTC
-            }), 2);
+            });
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
             fixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Count(t => t.OrderId == placed.OrderId) == 2
                 && Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) == null, "the two fills and the order's end");
@@ -244,7 +273,7 @@ public sealed class PoloniexVendorTests
             Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
             fixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) != null, "the order");
 
-            fixture.FillAndAwaitBalanceReads(() => fixture.Server.Fill(long.Parse(placed.OrderId)), 1);
+            fixture.Server.Fill(long.Parse(placed.OrderId));
             fixture.WaitFor(() => Holds("214", 9669.45, 0.24173625) && Holds("300", 5.9975, 0.011995), "the balances after the fill");
             var fee = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId).Fee;
             Assert.Equal(("300", 0.0025), (fee.AssetID, Math.Round(fee.Value, 9)));

@@ -20,6 +20,7 @@ namespace PoloniexVendor.PoloniexAPI.Clients.Core
         private readonly string apiKey;
         private readonly string apiSecret;
         private long nonce;
+        private readonly SemaphoreSlim requestLock = new SemaphoreSlim(1, 1);
         public long LastRequestTicks;
         private Stopwatch requestStopwatch;
 
@@ -408,6 +409,20 @@ namespace PoloniexVendor.PoloniexAPI.Clients.Core
         }
 
         protected override async Task ProcessRequest(ApiRequest apiRequest)
+        {
+            // The exchange takes a key's nonces only rising: one signed request at a time, from its nonce to its answer.
+            await this.requestLock.WaitAsync();
+            try
+            {
+                await this.SendSigned(apiRequest);
+            }
+            finally
+            {
+                this.requestLock.Release();
+            }
+        }
+
+        private async Task SendSigned(ApiRequest apiRequest)
         {
             var returned = new StringBuilder();
             returned.Append(NonceKey).Append('=').Append(Interlocked.Increment(ref this.nonce));
