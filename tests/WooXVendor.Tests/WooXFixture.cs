@@ -86,9 +86,8 @@ public sealed class WooXFixture : IDisposable
         Assert.True(result.Success, result.Message);
     }
 
-    /// <summary>A connection of the listed WOO X connection with the user's keys and the server's addresses (the fixture's server unless given;
-    /// the market stream at the path given, where one is).</summary>
-    public Connection CreateConnection(string applicationId, string apiKey, string secret, WooXServer server = null, string marketPath = null)
+    /// <summary>A connection of the listed WOO X connection with the user's keys and the server's addresses (the fixture's server unless given).</summary>
+    public Connection CreateConnection(string applicationId, string apiKey, string secret, WooXServer server = null)
     {
         server ??= Server;
         var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == Resources.VendorName);
@@ -98,7 +97,7 @@ public sealed class WooXFixture : IDisposable
         settings.GetItemByPath(Resources.ConnectionParametersInfo, Resources.SecretKey).Value = new PasswordHolder(secret);
         settings.Add(new SettingItemString("RestAPI", server.RestUrl));
         settings.Add(new SettingItemString("HistoricalKlineRestAPI", server.RestUrl));
-        settings.Add(new SettingItemString("MarketWs", marketPath == null ? server.StreamUrl : server.WsUrl(marketPath)));
+        settings.Add(new SettingItemString("MarketWs", server.StreamUrl));
         settings.Add(new SettingItemString("TradingWs", server.PrivateStreamUrl));
         return Core.Instance.Connections.CreateConnection(new ConnectionInfo
         {

@@ -125,12 +125,11 @@ public sealed class WooXTradingTests
     }
 
     // the symbol's bid/ask follow the exchange's best bid and offer (bbo) over the stream; a spot market buy goes out as
-    // its quantity at the ask (refused without an ask) and fills. On a market address of its own (the connections of one
-    // address share the stream of the first, which reads only the topics that one subscribed).
+    // its quantity at the ask (refused without an ask) and fills.
     [Fact]
     public void SpotSymbolsQuotesFollowTheBbo_AndAMarketBuyFills()
     {
-        var connection = fixture.CreateConnection("app-quotes", "key-1", "secret-1", marketPath: "/ws/stream/quotes");
+        var connection = fixture.CreateConnection("app-quotes", "key-1", "secret-1");
         Assert.True(connection.Connect().Success);
         var spot = connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
         Quote quote = null;
@@ -167,14 +166,13 @@ public sealed class WooXTradingTests
     }
 
     // a symbol watched after its book was set gets the held best bid and offer (it got none until the book was set again:
-    // the buy was refused), and the market buy fills at the ask, not at the last trade. On a market address of its own
-    // (the connections of one address share the stream of the first, which reads only the topics that one subscribed).
+    // the buy was refused), and the market buy fills at the ask, not at the last trade.
     [Fact]
     public void QuoteSubscribedAfterTheBook_GetsTheBbo_AndAMarketBuyFillsAtTheAsk()
     {
         fixture.Server.SetBook(WooXFixture.Spot, new[] { new[] { 2501.0, 1 } }, new[] { new[] { 2499.0, 1 } }, 5000);
         fixture.Server.SetPrice(WooXFixture.Spot, 2500);
-        var connection = fixture.CreateConnection("app-bbo", "key-1", "secret-1", marketPath: "/ws/stream/bbo");
+        var connection = fixture.CreateConnection("app-bbo", "key-1", "secret-1");
         Assert.True(connection.Connect().Success);
         var spot = connection.BusinessObjects.GetSymbol(WooXFixture.Spot);
         QuoteHandler onQuote = (_, _) => { };

@@ -90,6 +90,43 @@ public sealed class WooXVendorTests
         }
     }
 
+    // connections of the fixture's market address, of another and of the same application id, each get the trades of a
+    // symbol the fixture's connection doesn't watch; the one of the same id, disconnected, leaves the fixture's its trades
+    [Fact]
+    public void ConnectionsOfOneMarketAddress_EachGetTheirSymbolsTrades()
+    {
+        var perp = fixture.Connection.BusinessObjects.GetSymbol(WooXFixture.Perp);
+        Last perpLast = null;
+        LastHandler onPerpLast = (_, l) => perpLast = l;
+        perp.NewLast += onPerpLast;
+        var lasts = new Last[2];
+        var connections = new[] { fixture.CreateConnection("app-2", "key-1", "secret-1"), fixture.CreateConnection("app-1", "key-1", "secret-1") };
+        try
+        {
+            for (int i = 0; i < 2; i++)
+            {
+                int index = i;
+                Assert.True(connections[i].Connect().Success);
+                connections[i].BusinessObjects.GetSymbol("PERP_ETH_USDT").NewLast += (_, l) => lasts[index] = l;
+            }
+            WooXFixture.WaitFor(() => fixture.Server.SubscribersOf("PERP_ETH_USDT", WooXFixture.Protocol.TradeTopic) > 0
+                && fixture.Server.SubscribersOf(WooXFixture.Perp, WooXFixture.Protocol.TradeTopic) > 0, "the subscriptions");
+            fixture.Server.PublishTrade("PERP_ETH_USDT", 250, 1, true);
+            WooXFixture.WaitFor(() => lasts[0] != null && lasts[1] != null, "the trades of each connection");
+            Assert.Equal((250d, 250d), (lasts[0].Price, lasts[1].Price));
+
+            connections[1].Disconnect();
+            fixture.Server.PublishTrade(WooXFixture.Perp, 201, 1, false);
+            WooXFixture.WaitFor(() => perpLast?.Price == 201, "the fixture connection's trade");
+        }
+        finally
+        {
+            perp.NewLast -= onPerpLast;
+            foreach (var connection in connections)
+                Core.Instance.Connections.RemoveConnection(connection);
+        }
+    }
+
     [Fact]
     public void LoadsMinuteBarsAndTicksOfTheExchangesHistory()
     {

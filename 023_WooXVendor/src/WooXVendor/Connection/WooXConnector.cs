@@ -30,9 +30,9 @@ namespace WooXVendor.Connection
 			this.httpClient = new HttpClient();
 			this.subscriptionsByTopic = new ConcurrentDictionary<string, WooXSymbolSubscription>();
 			this.subscriptionsBySymbol = new ConcurrentDictionary<WooXSymbol, WooXSymbolSubscription>();
-			// The listener id is the application id with a fixed suffix, so connectors with
-			// different application ids get separate listeners.
-			this.streamListener = new WooXStreamListener(this.settings.ApplicationId + StringTable.ListenerIdSuffix(), this.settings.MarketWs);
+			// The listener id is the application id with a fixed suffix and a number of its own, so
+			// each connector gets a listener of its own (also one of the same application id).
+			this.streamListener = new WooXStreamListener(this.settings.ApplicationId + StringTable.ListenerIdSuffix() + Guid.NewGuid().ToString("N"), this.settings.MarketWs);
 			// Registers one listener for the market websocket; every connection pings every 10
 			// seconds and is always allowed to reconnect.
 			this.streamConnectionManager = StreamConnectionManagerFactory.RegisterListener(this.streamListener, new StreamConnectionManagerConfig
@@ -107,6 +107,7 @@ namespace WooXVendor.Connection
 		{
 			error = null;
 			this.streamListener.OnMessageReceived += this.OnStreamMessage;
+			WooXConnector.connectors[this] = true;
 			this.streamConnectionManager.Error += new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionError);
 			this.streamConnectionManager.Log += new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionLog);
 			this.streamConnectionManager.StreamConnectionDisconnected += new EventHandler<StreamConnectionEventArgs>(this.OnStreamConnectionDisconnected);
@@ -119,6 +120,7 @@ namespace WooXVendor.Connection
 			// Cleared first so that IsConnected reads false while the subscriptions are being torn
 			// down.
 			this.IsConnected = false;
+			WooXConnector.connectors.TryRemove(this, out _);
 			ConcurrentDictionary<string, WooXSymbolSubscription> concurrentDictionary = this.subscriptionsByTopic;
 			if (concurrentDictionary != null)
 			{
@@ -703,14 +705,20 @@ namespace WooXVendor.Connection
 		}
 
 		/// <summary>
-		/// A topic type is known only for stream names in subscriptionsByTopic, so data for an
-		/// unsubscribed stream parses to false.
+		/// A topic type is known only for stream names in the subscriptionsByTopic of a connected
+		/// connector (the connectors of one address share its streams and the first one's adapter),
+		/// so data for an unsubscribed stream parses to false.
 		/// </summary>
 		bool IWooXMarketTopicTypeParser.TryParse(string topic, out string topicType)
 		{
 			topicType = null;
 			WooXSymbolSubscription subscription;
-			return this.subscriptionsByTopic.TryGetValue(topic, out subscription) && subscription.TryParseTopicType(topic, out topicType);
+			foreach (WooXConnector connector in WooXConnector.connectors.Keys)
+			{
+				if (connector.subscriptionsByTopic.TryGetValue(topic, out subscription) && subscription.TryParseTopicType(topic, out topicType))
+					return true;
+			}
+			return false;
 		}
 
 		public WooXOrderBook RequestOrderBook(WooXSymbol symbol, CancellationToken cancellationToken, out string error)
@@ -746,6 +754,7 @@ namespace WooXVendor.Connection
 		private readonly HttpClient httpClient;
 		private readonly ConcurrentDictionary<string, WooXSymbolSubscription> subscriptionsByTopic;
 		private readonly ConcurrentDictionary<WooXSymbol, WooXSymbolSubscription> subscriptionsBySymbol;
+		private static readonly ConcurrentDictionary<WooXConnector, bool> connectors = new ConcurrentDictionary<WooXConnector, bool>();
 		private bool isConnected;
 		private TimeSpan roundTripTime;
 		protected global::WooXConnector.WooXRateLimits waiters;
