@@ -5,7 +5,8 @@
 // trades: buy/sell (limit, market, stop-limit, stop-market; post-only and reduce-only), edit, cancel, cancel all by
 // instrument, close position, open orders, positions, account summary, user trades, deposits and withdrawals, the
 // transaction log (private/get_transaction_log by type, continued by entry id), book summary. Inverse contracts: amounts are in USD, margin and P/L in the coin. Market orders fill at the mark price
-// (SetMarkPrice); resting limits fill when the mark crosses them; stops trigger when it reaches them. After each change
+// (SetMarkPrice), or at the ask (a buy) or bid (a sell) of the instrument's quote published since (mended: they took the mark
+// over the published quote), as do limits crossing it when placed; resting limits fill when the mark crosses them; stops trigger when it reaches them. After each change
 // a session that subscribed its private channels (with its access token) gets the user.changes and user.portfolio
 // pushes (channel names of constants.cs; the client's own channel names are markers).
 using Newtonsoft.Json.Linq;
@@ -51,6 +52,7 @@ public sealed partial class DeribitExchange
     private readonly Dictionary<string, Order> orders = new();
     private readonly Dictionary<string, Position> positions = new();
     private readonly Dictionary<string, decimal> marks = new();
+    private readonly Dictionary<string, (decimal Bid, decimal Ask)> quotes = new();
     private readonly List<JObject> userTrades = new();
     private readonly List<(string Method, string Currency, JObject Item)> transfers = new();
     private readonly List<JObject> transactionLog = new();
@@ -102,6 +104,7 @@ public sealed partial class DeribitExchange
         lock (tradingLock)
         {
             marks[instrument] = price;
+            quotes.Remove(instrument);
             foreach (var order in orders.Values.Where(o => o.Instrument == instrument && o.IsLive).ToList())
             {
                 if (order.State == "untriggered")
@@ -204,6 +207,7 @@ public sealed partial class DeribitExchange
         if (order.ReduceOnly && !Reduces(order))
             return (null, Err(11098, "reduce_only: the order would not reduce a position"));
         marks.TryGetValue(name, out var mark);
+        mark = Touch(order, mark);
         if (order.Type == "market" && mark <= 0)
             return (null, Err(10040, "no mark price for " + name));
         if (order.PostOnly && order.Type == "limit" && mark > 0 && Crosses(order, mark))
@@ -259,8 +263,8 @@ public sealed partial class DeribitExchange
         order.ReduceOnly = p.Value<bool?>(PReduceOnly) == true;
         order.Updated = Ms(DateTime.UtcNow);
         var trades = new List<JObject>();
-        if (order.State == "open" && marks.TryGetValue(order.Instrument, out var mark) && Crosses(order, mark))
-            trades.Add(Fill(order, mark, order.Remaining, "T"));
+        if (order.State == "open" && Touch(order, marks.GetValueOrDefault(order.Instrument)) is var touch and > 0 && Crosses(order, touch))
+            trades.Add(Fill(order, touch, order.Remaining, "T"));
         PushChanges(order, trades);
         return (new JObject { ["order"] = ToJson(order), ["trades"] = new JArray(trades) }, null);
     }
@@ -297,6 +301,10 @@ public sealed partial class DeribitExchange
             parameters[PPrice] = p[PPrice];
         return Place(position.Size > 0 ? "sell" : "buy", parameters);
     }
+
+    /// <summary>The price an order meets: the side of the instrument's published quote it takes, else the mark.</summary>
+    private decimal Touch(Order order, decimal mark) =>
+        quotes.TryGetValue(order.Instrument, out var quote) ? order.Direction == "buy" ? quote.Ask : quote.Bid : mark;
 
     private static bool Crosses(Order order, decimal mark) =>
         order.Price is { } price && (order.Direction == "buy" ? price >= mark : price <= mark);

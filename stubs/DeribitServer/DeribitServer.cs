@@ -62,12 +62,15 @@ public sealed partial class DeribitExchange : LocalServer
     /// <summary>The channels all open sessions hold, as the client named them (type.instrument for the typed ones).</summary>
     public string[] AllChannels() => Sessions.SelectMany(s => { lock (Channels(s)) return Channels(s).ToArray(); }).ToArray();
 
-    public int PublishQuote(string instrument, decimal bid, decimal bidSize, decimal ask, decimal askSize, DateTime time) =>
-        Publish(QuoteType, instrument, new JObject
+    public int PublishQuote(string instrument, decimal bid, decimal bidSize, decimal ask, decimal askSize, DateTime time)
+    {
+        lock (tradingLock) quotes[instrument] = (bid, ask);
+        return Publish(QuoteType, instrument, new JObject
         {
             ["instrument_name"] = instrument, ["timestamp"] = Ms(time), ["best_bid_price"] = bid, ["best_bid_amount"] = bidSize,
             ["best_ask_price"] = ask, ["best_ask_amount"] = askSize
         });
+    }
 
     public int PublishTrade(string instrument, decimal price, decimal amount, bool buy, DateTime time) =>
         Publish(TradeType, instrument, new JObject

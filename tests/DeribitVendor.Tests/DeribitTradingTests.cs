@@ -72,6 +72,24 @@ public sealed class DeribitTradingTests
         Assert.Equal(0, fixture.Server.PositionSize("BTC-PERPETUAL"));
     }
 
+    // Fault: a market order filled at the mark price although the exchange quoted the instrument (a buy takes the ask, a sell the bid).
+    [Fact]
+    public void MarketOrdersFillAtTheQuotedAskAndBid()
+    {
+        fixture.Server.PublishQuote("BTC-PERPETUAL", 40100, 50, 40110, 50, DateTime.UtcNow);
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = Perpetual, Account = Account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 30, TimeInForce = TimeInForce.IOC
+        });
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC-PERPETUAL", fixture.Connection.Id) != null, "the position");
+        Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = Core.Instance.GetPositionById("BTC-PERPETUAL", fixture.Connection.Id), CloseQuantity = 30 });
+        fixture.WaitFor(() => Core.Instance.GetPositionById("BTC-PERPETUAL", fixture.Connection.Id) == null
+            && fixture.Connection.BusinessObjects.Trades.Any(t => t.Quantity == 30 && t.Side == Side.Sell), "the position to close");
+        fixture.Server.SetMarkPrice("BTC-PERPETUAL", 40000);
+        var trades = fixture.Connection.BusinessObjects.Trades.Where(t => t.Quantity == 30).ToArray();
+        Assert.Equal((40110d, 40100d), (trades.Single(t => t.Side == Side.Buy).Price, trades.Single(t => t.Side == Side.Sell).Price));
+    }
+
     [Fact]
     public void ModifyRefusesAChangedTimeInForce_AnAmountOffTheContractSizeIsRefusedByTheExchange()
     {

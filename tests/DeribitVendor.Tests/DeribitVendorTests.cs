@@ -50,6 +50,8 @@ public sealed class DeribitVendorTests
         {
             perpetual.NewQuote -= onQuote;
             perpetual.NewLast -= onLast;
+            // the market back at the fixture's mark (market orders would take the quote's bid or ask)
+            fixture.Server.SetMarkPrice("BTC-PERPETUAL", 40000);
         }
     }
 
