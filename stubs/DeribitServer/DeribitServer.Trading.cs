@@ -52,7 +52,7 @@ public sealed partial class DeribitExchange
     private readonly Dictionary<string, Order> orders = new();
     private readonly Dictionary<string, Position> positions = new();
     private readonly Dictionary<string, decimal> marks = new();
-    private readonly Dictionary<string, (decimal Bid, decimal Ask)> quotes = new();
+    private readonly Dictionary<string, JObject> quotes = new();
     private readonly List<JObject> userTrades = new();
     private readonly List<(string Method, string Currency, JObject Item)> transfers = new();
     private readonly List<JObject> transactionLog = new();
@@ -304,7 +304,7 @@ public sealed partial class DeribitExchange
 
     /// <summary>The price an order meets: the side of the instrument's published quote it takes, else the mark.</summary>
     private decimal Touch(Order order, decimal mark) =>
-        quotes.TryGetValue(order.Instrument, out var quote) ? order.Direction == "buy" ? quote.Ask : quote.Bid : mark;
+        quotes.TryGetValue(order.Instrument, out var quote) ? quote.Value<decimal>(order.Direction == "buy" ? "best_ask_price" : "best_bid_price") : mark;
 
     private static bool Crosses(Order order, decimal mark) =>
         order.Price is { } price && (order.Direction == "buy" ? price >= mark : price <= mark);

@@ -4,7 +4,8 @@
 // repository: here they are the markers those tables return ("{낸}", "{냎낣.냎낒냶}"...), taken as the client sends and
 // reads them. Served: the signed login (HMAC-SHA256 of "timestamp\nnonce\ndata" with the client secret), the currency
 // and instrument lists, chart bars (public/get_tradingview_chart_data), trades by instrument and time, subscribe and
-// unsubscribe, and pushes on the quote, trade, ticker and book channels of the subscribed instruments. The private (account and
+// unsubscribe, and pushes on the quote, trade, ticker and book channels of the subscribed instruments (a new quote subscriber gets the
+// instrument's last quote; mended: it got nothing until the next). The private (account and
 // trading) methods are in DeribitServer.Trading.cs.
 using System.Collections.Concurrent;
 using System.Security.Cryptography;
@@ -64,12 +65,13 @@ public sealed partial class DeribitExchange : LocalServer
 
     public int PublishQuote(string instrument, decimal bid, decimal bidSize, decimal ask, decimal askSize, DateTime time)
     {
-        lock (tradingLock) quotes[instrument] = (bid, ask);
-        return Publish(QuoteType, instrument, new JObject
+        var quote = new JObject
         {
             ["instrument_name"] = instrument, ["timestamp"] = Ms(time), ["best_bid_price"] = bid, ["best_bid_amount"] = bidSize,
             ["best_ask_price"] = ask, ["best_ask_amount"] = askSize
-        });
+        };
+        lock (tradingLock) quotes[instrument] = quote;
+        return Publish(QuoteType, instrument, quote);
     }
 
     public int PublishTrade(string instrument, decimal price, decimal amount, bool buy, DateTime time) =>
@@ -171,6 +173,10 @@ public sealed partial class DeribitExchange : LocalServer
                         else Channels(session).Remove(channel);
                 }
                 Reply(session, id, new JArray(channels));
+                if (method == Subscribe)
+                    lock (tradingLock)
+                        foreach (var channel in channels.Where(c => c.StartsWith(QuoteType + ".") && quotes.ContainsKey(c[(QuoteType.Length + 1)..])))
+                            Notify(session, channel, quotes[channel[(QuoteType.Length + 1)..]]);
                 return;
             default:
                 if (OnTradingMessage(session, id, method, parameters))

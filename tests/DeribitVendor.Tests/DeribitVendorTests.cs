@@ -55,6 +55,28 @@ public sealed class DeribitVendorTests
         }
     }
 
+    // Fault: a new quote subscriber got nothing until the instrument was quoted again (the exchange gives the current quote).
+    [Fact]
+    public void NewQuoteSubscriberGetsTheCurrentQuote()
+    {
+        var perpetual = fixture.Connection.BusinessObjects.GetSymbol("BTC-PERPETUAL");
+        fixture.WaitFor(() => fixture.Server.SubscribersOf(DeribitExchange.QuoteType, "BTC-PERPETUAL") == 0, "no quote subscription");
+        fixture.Server.PublishQuote("BTC-PERPETUAL", 39990, 7, 40010, 8, DateTime.UtcNow);
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        perpetual.NewQuote += onQuote;
+        try
+        {
+            fixture.WaitFor(() => quote != null, "the current quote");
+            Assert.Equal((39990d, 7d, 40010d, 8d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+        }
+        finally
+        {
+            perpetual.NewQuote -= onQuote;
+            fixture.Server.SetMarkPrice("BTC-PERPETUAL", 40000);
+        }
+    }
+
     [Fact]
     public void LoadsMinuteBarsAndTicks()
     {
