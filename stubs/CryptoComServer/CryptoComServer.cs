@@ -13,7 +13,7 @@
 // positions, trades and order history and close a position at the market (tickers: of all traded instruments
 // without an instrument name); on the socket an account authorises with
 // public/auth (HMAC of method + id + key + nonce) and then gets user.order, user.trade, user.balance and
-// user.positions pushes of its own orders, fills, balance and positions.
+// user.positions pushes of its own orders, fills, balance and positions (mended: a partial fill pushed no balance).
 using System.Net;
 using System.Net.Sockets;
 using System.Net.WebSockets;
@@ -225,7 +225,10 @@ public sealed class CryptoComServer : IDisposable
         PushUser(owner, "user.trade", View(trade));
         PushUser(owner, "user.positions", Positions(owner).ToArray());
         if (filled < (double)order["quantity"]!)
+        {
             PushUser(owner, "user.order", View(order));
+            PushUser(owner, "user.balance", Balance(owner));
+        }
         else
             Close(order, "FILLED");
     }

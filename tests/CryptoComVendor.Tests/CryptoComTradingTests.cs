@@ -95,6 +95,18 @@ public class CryptoComTradingTests : IDisposable
         Assert.Empty(vendor.GetPendingOrders(CancellationToken.None));
     }
 
+    // Fault: a resting order's partial fill pushed no balance, so its fee never reached the core until the order left the book.
+    [Fact]
+    public void PartialFillOfARestingOrderPushesTheBalance()
+    {
+        var vendor = Connect("key1", "secret1");
+        Order(vendor, Side.Sell, 101, 2);
+
+        Order(Connect("key2", "secret2", false), Side.Buy, 101, 1);
+
+        Wait<MessageCryptoAssetBalances>(b => Math.Abs(b.TotalBalance - (10000 - 0.101)) < 1e-9 && Math.Abs(b.AvailableBalance - (10000 - 0.101 - 101)) < 1e-9);
+    }
+
     // A position brought back to flat by an opposite trade is closed on the user stream.
     [Fact]
     public void OppositeTradeClosesThePosition()
