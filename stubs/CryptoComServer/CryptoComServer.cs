@@ -9,7 +9,8 @@
 // ((mark - index) / index) are sent on subscribe and with each change of the book; it sends public/heartbeat and
 // counts the answers. The instrument list carries the spot and the derivatives fields (a perpetual and a future).
 // Accounts (key1, key2) trade against each other: each has a USDT balance (fees of 0.1% and realised PnL taken from
-// it, resting orders reserved) and positions by instrument. The private calls list the account summary, open orders,
+// it, resting orders reserved) and positions by instrument; a spot exchange (new CryptoComServer(spot: true)) books a fill's
+// value into the USDT balance and its quantity into the product's (mended: a spot fill booked only its fee). The private calls list the account summary, open orders,
 // positions, trades and order history and close a position at the market (tickers: of all traded instruments
 // without an instrument name); on the socket an account authorises with
 // public/auth (HMAC of method + id + key + nonce) and then gets user.order, user.trade, user.balance and
@@ -37,14 +38,17 @@ public sealed class CryptoComServer : IDisposable
     private readonly Dictionary<string, double> lastPrice = new();
     private readonly Dictionary<string, (double open, double high, double low, double volume)> dayStats = new();
     private readonly List<Session> sessions = new();
+    private readonly bool spot;
+    private readonly Dictionary<(string owner, string currency), double> holdings = new();
 
     public string Url { get; }
     public string WsUrl => Url.Replace("http://127.0.0.1", "ws://localhost") + "ws"; // by host name, as ExchangeServers.LocalServer.WsUrl says why
     public int HeartbeatsAnswered;
     public IReadOnlyDictionary<string, JObject> Orders => orders;
 
-    public CryptoComServer()
+    public CryptoComServer(bool spot = false)
     {
+        this.spot = spot;
         var probe = new TcpListener(IPAddress.Loopback, 0);
         probe.Start();
         int port = ((IPEndPoint)probe.LocalEndpoint).Port;
@@ -221,6 +225,8 @@ public sealed class CryptoComServer : IDisposable
             q += dq;
         }
         positions[(owner, instrument)] = (q, Math.Abs(q) < 1e-12 ? 0 : cost);
+        if (spot)
+            (holdings[(owner, instrument.Split('_')[0])], pnl) = (holdings.GetValueOrDefault((owner, instrument.Split('_')[0])) + dq, -dq * price);
         balances[owner] = balances.GetValueOrDefault(owner, InitialBalance) - fee + pnl;
         PushUser(owner, "user.trade", View(trade));
         PushUser(owner, "user.positions", Positions(owner).ToArray());
@@ -233,12 +239,13 @@ public sealed class CryptoComServer : IDisposable
             Close(order, "FILLED");
     }
 
-    /// <summary>The account's USDT balance: resting orders' value reserved.</summary>
-    private JObject Balance(string owner)
+    /// <summary>The account's USDT balance: resting orders' value reserved; on a spot exchange also the products bought.</summary>
+    private JObject[] Balance(string owner)
     {
         double balance = balances.GetValueOrDefault(owner, InitialBalance);
         double reserved = orders.Values.Where(o => (string)o["owner"] == owner).Sum(o => (double)o["remaining"]! * (double)o["price"]!);
-        return new JObject { ["currency"] = "USDT", ["balance"] = balance, ["available"] = balance - reserved, ["order"] = reserved, ["stake"] = 0.0 };
+        return holdings.Where(h => h.Key.owner == owner).Select(h => new JObject { ["currency"] = h.Key.currency, ["balance"] = h.Value, ["available"] = h.Value, ["order"] = 0.0, ["stake"] = 0.0 })
+            .Prepend(new JObject { ["currency"] = "USDT", ["balance"] = balance, ["available"] = balance - reserved, ["order"] = reserved, ["stake"] = 0.0 }).ToArray();
     }
 
     private IEnumerable<JObject> Positions(string owner) => positions.Where(p => p.Key.owner == owner).Select(p => new JObject

@@ -11,7 +11,7 @@ namespace CryptoComVendor.Tests;
 /// </summary>
 public class CryptoComSpotAccountTests : IDisposable
 {
-    private readonly CryptoComServer.CryptoComServer server = new();
+    private readonly CryptoComServer.CryptoComServer server = new(spot: true);
     private readonly ConcurrentQueue<Message> messages = new();
     private readonly List<Vendor> vendors = new();
 
@@ -70,7 +70,8 @@ public class CryptoComSpotAccountTests : IDisposable
         Assert.Contains(pending.AdditionalInfoItems, i => i.Id == "spot_order");
     }
 
-    // A spot fill arrives on the user stream as the trade (fee in its currency), the filled order and the balance.
+    // A spot fill arrives on the user stream as the trade (fee in its currency), the filled order and the balances
+    // (fault: only the fee was booked: the quote currency paid nothing for the bought product, which was not added).
     [Fact]
     public void SpotFillReachesTheCoreOverTheUserStream()
     {
@@ -83,8 +84,11 @@ public class CryptoComSpotAccountTests : IDisposable
         Assert.Equal((101, 1, 0.101, "USDT"), (trade.Price, trade.Quantity, Math.Round(trade.Fee.Value, 6), trade.Fee.AssetID));
         Wait<MessageCloseOrder>(c => c.OrderId == id);
         Assert.Equal(OrderStatus.Filled, Wait<MessageOrderHistory>(h => h.OrderId == id).Status);
-        Wait<MessageCryptoAssetBalances>(b => Math.Abs(b.TotalBalance - (10000 - 0.101)) < 1e-9);
-        Assert.Equal(10000 - 0.101, Assert.Single(vendor.GetCryptoAssetBalances(CancellationToken.None)).TotalBalance, 9);
+        Wait<MessageCryptoAssetBalances>(b => b.AssetId == "USDT" && Math.Abs(b.TotalBalance - (10000 - 101.101)) < 1e-9);
+        Wait<MessageCryptoAssetBalances>(b => b.AssetId == "BTC" && b.TotalBalance == 1);
+        var balances = vendor.GetCryptoAssetBalances(CancellationToken.None);
+        Assert.Equal(10000 - 101.101, balances.Single(b => b.AssetId == "USDT").TotalBalance, 9);
+        Assert.Equal(1, balances.Single(b => b.AssetId == "BTC").TotalBalance);
     }
 
     // The spot trade history is asked day by day over the range and lists the account's fills.
