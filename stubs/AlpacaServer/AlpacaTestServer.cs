@@ -1,8 +1,8 @@
 // Stands in for: the Alpaca broker's servers (trading REST API, market data REST API, the trading stream and the
 // stock and crypto data streams). A small server on 127.0.0.1 (free port) that holds assets, an account, orders,
 // positions, fills, option contracts, trades and quotes: REST requests must carry the key headers; orders are kept
-// and filled (market orders at the last trade price), each change goes out on the trading stream as a trade update
-// and moves the position and the cash; history pages are cut from the held trades (bars are built from them);
+// and filled (mended: market orders and limit orders that cross at once at the quote's ask or bid, at the last trade
+// price only where no quote is set), each change goes out on the trading stream as a trade update and moves the position and the cash; history pages are cut from the held trades (bars are built from them);
 // pushed quotes, trades, bars and books reach the data stream sessions that subscribed to them.
 using System.Collections.Concurrent;
 using System.Globalization;
@@ -282,7 +282,7 @@ public sealed class AlpacaTestServer : LocalServer
             return Error(422, 40010001, "stop orders require a stop price");
 
         var order = CreateOrder(asset, body);
-        if (type == "market")
+        if (type is "market" or "limit")
             ScheduleMarketFill(order);
         return Ok(order.DeepClone());
     }
@@ -317,9 +317,11 @@ public sealed class AlpacaTestServer : LocalServer
         var id = Guid.Parse((string)order["id"]);
         var symbol = (string)order["symbol"];
         var quantity = Number(order["qty"]);
-        var last = LastTrade(symbol);
-        if (last != null)
-            _ = Task.Delay(50).ContinueWith(_ => Fill(id, last.Price, quantity));
+        var buy = (string)order["side"] == "buy";
+        var price = quotes.TryGetValue(symbol, out var quote) ? (decimal)quote[buy ? "ap" : "bp"] : LastTrade(symbol)?.Price;
+        var limit = (string)order["limit_price"];
+        if (price != null && (limit == null || (buy ? price <= Number(limit) : price >= Number(limit))))
+            _ = Task.Delay(50).ContinueWith(_ => Fill(id, price.Value, quantity));
     }
 
     private HttpResponseData CancelOrder(string id)

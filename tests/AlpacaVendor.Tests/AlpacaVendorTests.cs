@@ -101,6 +101,7 @@ public sealed class AlpacaVendorTests
     [Fact]
     public void FilledMarketOrderBecomesATradeAndAPosition_ClosingItFlattens()
     {
+        fixture.Server.SetQuote("AAPL", AlpacaFixture.HistoryStart.AddMinutes(3), 170.00m, 200, 170.30m, 300);
         Assert.Equal(TradingOperationResultStatus.Success, PlaceMarket(fixture.Symbol(fixture.Aapl), Side.Buy, 10).Status);
         var id = (string)fixture.Server.Orders.Single(o => (string)o["symbol"] == "AAPL" && (string)o["side"] == "buy")["id"];
         var positionId = fixture.Aapl.ToString();
@@ -108,9 +109,9 @@ public sealed class AlpacaVendorTests
             && Core.Instance.GetPositionById(positionId, fixture.Connection.Id) != null, "the trade and the position");
 
         var trade = fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == id);
-        Assert.Equal((170.20, 10d, Side.Buy), (trade.Price, trade.Quantity, trade.Side));
+        Assert.Equal((170.30, 10d, Side.Buy), (trade.Price, trade.Quantity, trade.Side));
         var position = Core.Instance.GetPositionById(positionId, fixture.Connection.Id);
-        Assert.Equal((Side.Buy, 10d, 170.20), (position.Side, position.Quantity, position.OpenPrice));
+        Assert.Equal((Side.Buy, 10d, 170.30), (position.Side, position.Quantity, position.OpenPrice));
         // the account is read again after each update
         AlpacaFixture.WaitFor(() => fixture.Connection.BusinessObjects.GetAccount(fixture.Server.AccountId.ToString()).Balance == (double)fixture.Server.Cash, "the account update");
 
@@ -150,6 +151,27 @@ public sealed class AlpacaVendorTests
         // sold at 200, bought back at 190: +40 (it once came out as -40, the long's formula)
         var closing = fixture.Connection.BusinessObjects.Trades.Single(t => t.Side == Side.Buy && t.Symbol == tsla);
         Assert.Equal(40d, closing.GrossPnl.Value);
+    }
+
+    [Fact]
+    public void MarketAndCrossingLimitOrdersFillAtOnceAtTheQuote()
+    {
+        // MSFT's last trade is 400; with a quote published a market buy takes the ask and a limit sell at the bid fills
+        var msft = fixture.Symbol(fixture.Msft);
+        var positionId = fixture.Msft.ToString();
+        fixture.Server.SetQuote("MSFT", DateTime.UtcNow, 400.5m, 100, 401m, 100);
+        Assert.Equal(TradingOperationResultStatus.Success, PlaceMarket(msft, Side.Buy, 2).Status);
+        AlpacaFixture.WaitFor(() => Core.Instance.GetPositionById(positionId, fixture.Connection.Id) != null, "the long position");
+        Assert.Equal(401d, Core.Instance.GetPositionById(positionId, fixture.Connection.Id).OpenPrice);
+
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = msft, Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Sell, OrderTypeId = a.g.넁(), Price = 400, Quantity = 2, TimeInForce = TimeInForce.Day
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        AlpacaFixture.WaitFor(() => Core.Instance.GetPositionById(positionId, fixture.Connection.Id) == null
+            && fixture.Connection.BusinessObjects.Trades.Any(t => t.Symbol == msft && t.Side == Side.Sell), "the limit sell to fill");
+        Assert.Equal(400.5d, fixture.Connection.BusinessObjects.Trades.Last(t => t.Symbol == msft && t.Side == Side.Sell).Price);
     }
 
     [Fact]
