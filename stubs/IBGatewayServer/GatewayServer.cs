@@ -3,7 +3,8 @@
 // instruments, answers contract searches from it, streams quotes for subscribed contracts, builds daily bars, keeps
 // orders (a market order, or a limit order its price reaches, fills at once at the ask or bid and changes the portfolio,
 // which goes to the account's subscribers as a portfolio update, and its cost or proceeds to the account's cash, sent
-// to them as an account value), cancels working orders, and streams each position's P/L (reqPnLSingle: on the request
+// to them as an account value; mended: a fill joins the account's line of the contract on that exchange, so a partial
+// close keeps the average cost, where each fill was a line of its own and a reduction moved it), cancels working orders, and streams each position's P/L (reqPnLSingle: on the request
 // and on each new mark price).
 using System.Buffers.Binary;
 using System.Collections.Concurrent;
@@ -234,7 +235,15 @@ public sealed class GatewayServer : IDisposable
                 OrderStates[id] = "Filled";
                 Send("orderStatus", id, "Filled", quantity, 0, fill, 1000 + id, 0, fill, 0, "", 0);
                 lock (Portfolio)
-                    Portfolio.Add((f[20], i, f[9], buy ? quantity : -quantity, fill));
+                {
+                    // one line per account, contract and exchange: adding averages its cost, reducing keeps it, reversing takes the fill's
+                    int at = Portfolio.FindIndex(l => l.Account == f[20] && l.Instrument.ConId == i.ConId && l.Exchange == f[9]);
+                    decimal had = at < 0 ? 0 : Portfolio[at].Position, signed = buy ? quantity : -quantity, now = had + signed;
+                    double average = had == 0 || Math.Sign(now) != Math.Sign(had) ? fill
+                        : Math.Sign(signed) == Math.Sign(had) ? ((double)had * Portfolio[at].AverageCost + (double)signed * fill) / (double)now : Portfolio[at].AverageCost;
+                    if (at >= 0) Portfolio.RemoveAt(at);
+                    Portfolio.Add((f[20], i, f[9], now, average));
+                }
                 double multiplier = double.TryParse(i.Multiplier, NumberStyles.Float, Inv, out var m) ? m : 1;
                 double cost = (double)(buy ? quantity : -quantity) * fill * multiplier;
                 double newCash = Cash.AddOrUpdate(f[20], -cost, (_, c) => c - cost);

@@ -174,6 +174,22 @@ public sealed class VendorTests : IDisposable
     }
 
     [Fact]
+    public void PartlyClosedPosition_KeepsItsOpenPrice()
+    {
+        Assert.True(Connect(server.Port).Connect().Success);
+        TradingOperationResult Market(Side side, double quantity) => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = Aapl(), Account = connection.BusinessObjects.GetAccount("DU100001"), Side = side, OrderTypeId = OrderType.Market, Quantity = quantity
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, Market(Side.Buy, 10).Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 10), 60000), "the position");
+        // 10 bought at the ask, 190.26; 4 sold at the bid, 190.24: 6 left, still opened at 190.26
+        Assert.Equal(TradingOperationResultStatus.Success, Market(Side.Sell, 4).Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 6), 60000), "the reduced position");
+        Assert.Equal(190.26, connection.BusinessObjects.Positions.Single().OpenPrice, 6);
+    }
+
+    [Fact]
     public void Accounts_ShowTheGatewaysCash_AndFollowAFill()
     {
         Assert.True(Connect(server.Port).Connect().Success);
