@@ -1,6 +1,7 @@
 // Stands in for the broker's trading workstation / gateway: a socket server on 127.0.0.1 speaking the framed protocol
 // of stubs/IBApi (4-byte big-endian length, '\0'-separated fields, first the message name). It holds a list of
-// instruments, answers contract searches from it, streams quotes for subscribed contracts, builds daily bars, keeps
+// instruments, answers contract searches from it, streams quotes for subscribed contracts (mended: at the mark price,
+// which the fills take, not the list price), builds daily bars, keeps
 // orders (a market order, or a limit order its price reaches, fills at once at the ask or bid and changes the portfolio,
 // which goes to the account's subscribers as a portfolio update, and its cost or proceeds to the account's cash, sent
 // to them as an account value; mended: a fill joins the account's line of the contract on that exchange, so a partial
@@ -190,11 +191,11 @@ public sealed class GatewayServer : IDisposable
                 int id = int.Parse(f[1], Inv);
                 var i = Match(f, 2).FirstOrDefault();
                 if (i == null) { Send("error", id, 200, "No security definition has been found for the request", ""); break; }
-                Send("tickPrice", id, 1, i.Price - i.MinTick);
+                Send("tickPrice", id, 1, Price(i) - i.MinTick);
                 Send("tickSize", id, 0, 100);
-                Send("tickPrice", id, 2, i.Price + i.MinTick);
+                Send("tickPrice", id, 2, Price(i) + i.MinTick);
                 Send("tickSize", id, 3, 200);
-                Send("tickPrice", id, 4, i.Price);
+                Send("tickPrice", id, 4, Price(i));
                 Send("tickSize", id, 5, 10);
                 break;
             }

@@ -60,6 +60,17 @@ public sealed class VendorTests : IDisposable
     }
 
     [Fact]
+    public void NewQuoteSubscriber_GetsTheQuoteAtTheCurrentMark()
+    {
+        server.Mark(server.Instruments[0].ConId, 200);
+        Assert.True(Connect(server.Port).Connect().Success);
+        var quotes = new BlockingCollection<Quote>();
+        Aapl().NewQuote += (_, q) => quotes.Add(q);
+        Assert.True(quotes.TryTake(out var quote, 60000));
+        Assert.Equal((199.99, 200.01), (quote.Bid, quote.Ask));
+    }
+
+    [Fact]
     public void PortfolioLotsOnSeveralExchanges_JoinIntoOneSmartPosition()
     {
         var aapl = server.Instruments[0];
