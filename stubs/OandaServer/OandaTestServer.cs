@@ -4,6 +4,7 @@
 //   GET  /v3/accounts, /v3/accounts/{id}/summary, /v3/accounts/{id}/instruments, /v3/accounts/{id}/changes
 //   GET  /v3/instruments/{instrument}/candles?price=B|A|M&granularity=&from=&to=   (held candles in [from, to))
 //   POST /v3/accounts/{id}/orders       MARKET fills at once at the last ask (buy) or bid (sell) and opens a trade;
+//                                       (mended: so does a LIMIT its price reaches at the last price; it waited)
 //                                       LIMIT, STOP, MARKET_IF_TOUCHED wait as pending orders; an unknown instrument
 //                                       or a market order with no price is refused (400, errorMessage)
 //   GET  /v3/accounts/{id}/pendingOrders, /v3/accounts/{id}/orders/{orderId}, /v3/accounts/{id}/openTrades,
@@ -275,7 +276,9 @@ public sealed class OandaTestServer : IDisposable
         if (type != "MARKET" && (string)order["timeInForce"] == "GTD")
             fields["gtdTime"] = order["gtdTime"]?.DeepClone();
 
-        if (type != "MARKET")
+        // a limit order its price reaches at the current price fills at once, as a market order does
+        if (type != "MARKET" && !(type == "LIMIT" && fields["price"] != null && prices.TryGetValue(instrument, out var quote)
+            && (units > 0 ? quote.Ask <= double.Parse((string)fields["price"], CultureInfo.InvariantCulture) : quote.Bid >= double.Parse((string)fields["price"], CultureInfo.InvariantCulture))))
         {
             var created = Transaction(account, type + "_ORDER", fields);
             account.Orders.Add(OrderOf(created));
@@ -288,14 +291,15 @@ public sealed class OandaTestServer : IDisposable
             return (400, new JsonObject { ["orderRejectTransaction"] = reject.DeepClone(), ["errorCode"] = "MARKET_HALTED", ["errorMessage"] = "The market is halted", ["lastTransactionID"] = (string)reject["id"] });
         }
 
-        fields["timeInForce"] = "FOK";
-        var marketOrder = Transaction(account, "MARKET_ORDER", fields);
+        if (type == "MARKET")
+            fields["timeInForce"] = "FOK";
+        var marketOrder = Transaction(account, type + "_ORDER", fields);
         var fillPrice = units > 0 ? price.Ask : price.Bid;
         var tradeId = (lastTransactionId + 1).ToString(CultureInfo.InvariantCulture);
         var fill = Transaction(account, "ORDER_FILL", new JsonObject
         {
             ["orderID"] = (string)marketOrder["id"], ["instrument"] = instrument, ["units"] = S(units), ["price"] = S(fillPrice), ["pl"] = "0", ["financing"] = "0", ["commission"] = "0",
-            ["accountBalance"] = S(account.Balance), ["reason"] = "MARKET_ORDER", ["tradeOpened"] = new JsonObject { ["tradeID"] = tradeId, ["units"] = S(units) }
+            ["accountBalance"] = S(account.Balance), ["reason"] = type + "_ORDER", ["tradeOpened"] = new JsonObject { ["tradeID"] = tradeId, ["units"] = S(units) }
         });
         account.Trades.Add(new JsonObject
         {

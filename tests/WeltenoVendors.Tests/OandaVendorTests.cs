@@ -154,6 +154,22 @@ public sealed class OandaVendorTests
     }
 
     [Fact]
+    public void LimitBuyAboveTheAskFillsAtOnceAtTheAsk()
+    {
+        fixture.Server.PublishPrice("EUR_USD", DateTime.UtcNow, 1.08501, 1_000_000, 1.08512, 2_000_000);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("EUR_USD"), Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+            OrderTypeId = OrderType.Limit, Price = 1.0900, Quantity = 1000, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+
+        OandaFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "EUR_USD"), "the position");
+        Assert.Equal((1.08512, 1000d), fixture.Connection.BusinessObjects.Positions.Where(p => p.Symbol.Id == "EUR_USD").Select(p => (p.OpenPrice, p.Quantity)).Single());
+        Assert.Empty(fixture.Server.PendingOrders(OandaFixture.AccountId));
+    }
+
+    [Fact]
     public void MarketOrderWithoutAPriceIsRefusedWithTheBrokersMessage()
     {
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
