@@ -10,6 +10,8 @@
 //   GET  /v3/accounts/{id}/pendingOrders, /v3/accounts/{id}/orders/{orderId}, /v3/accounts/{id}/openTrades,
 //        /v3/accounts/{id}/trades/{tradeId}
 //   PUT  /v3/accounts/{id}/orders/{orderId}/cancel
+//   PUT  /v3/accounts/{id}/trades/{tradeId}/close  (mended: was not served) all or some units at the bid or ask, the
+//                                       P/L into the balance and the fill's tradesClosed / tradeReduced
 //   GET  /v3/accounts/{id}/transactions (pages of ids) and /v3/accounts/{id}/transactions/idrange?from=&to=
 //   GET  /v3/accounts/{id}/pricing/stream?instruments=A,B  and  /v3/accounts/{id}/transactions/stream: open responses,
 //        one JSON object per line; prices are written as PublishPrice is called, transactions as they happen.
@@ -226,6 +228,11 @@ public sealed class OandaTestServer : IDisposable
                 case ("GET", "openTrades", 1):
                 case ("GET", "trades", 1):
                     return (200, new JsonObject { ["trades"] = new JsonArray(account.Trades.Select(t => t.DeepClone()).ToArray()), ["lastTransactionID"] = last });
+                case ("PUT", "trades", 3) when path[2] == "close":
+                    var open = account.Trades.FirstOrDefault(t => (string)t["id"] == path[1]);
+                    return open == null
+                        ? (404, new JsonObject { ["errorMessage"] = "The Trade specified does not exist" })
+                        : Close(account, open, (string)JsonNode.Parse(body ?? "{}")?["units"]);
                 case ("GET", "trades", 2):
                     var trade = account.Trades.FirstOrDefault(t => (string)t["id"] == path[1]);
                     return trade == null
@@ -310,6 +317,40 @@ public sealed class OandaTestServer : IDisposable
         {
             ["orderCreateTransaction"] = marketOrder.DeepClone(), ["orderFillTransaction"] = fill.DeepClone(),
             ["relatedTransactionIDs"] = new JsonArray((string)marketOrder["id"], (string)fill["id"]), ["lastTransactionID"] = (string)fill["id"]
+        });
+    }
+
+    /// <summary>Closes the trade ("ALL") or some of its units at the bid (long) or ask (short); its P/L goes into the balance.</summary>
+    private (int, JsonObject) Close(Account account, JsonObject trade, string units)
+    {
+        var instrument = (string)trade["instrument"];
+        var current = double.Parse((string)trade["currentUnits"], CultureInfo.InvariantCulture);
+        if (!prices.TryGetValue(instrument, out var price))
+            return (400, new JsonObject { ["errorCode"] = "MARKET_HALTED", ["errorMessage"] = "The market is halted", ["lastTransactionID"] = lastTransactionId.ToString(CultureInfo.InvariantCulture) });
+        var closing = units is null or "ALL" ? current : Math.Sign(current) * Math.Min(Math.Abs(current), double.Parse(units, CultureInfo.InvariantCulture));
+        var fillPrice = current > 0 ? price.Bid : price.Ask;
+        var pl = closing * (fillPrice - double.Parse((string)trade["price"], CultureInfo.InvariantCulture));
+        account.Balance += pl;
+        var left = current - closing;
+        if (left == 0)
+            account.Trades.Remove(trade);
+        else
+            trade["currentUnits"] = S(left);
+        var order = Transaction(account, "MARKET_ORDER", new JsonObject
+        {
+            ["instrument"] = instrument, ["units"] = S(-closing), ["timeInForce"] = "FOK", ["positionFill"] = "REDUCE_ONLY", ["reason"] = "TRADE_CLOSE",
+            ["tradeClose"] = new JsonObject { ["tradeID"] = (string)trade["id"], ["units"] = units ?? "ALL" }
+        });
+        var closed = new JsonObject { ["tradeID"] = (string)trade["id"], ["units"] = S(-closing), ["realizedPL"] = S(pl), ["financing"] = "0" };
+        var fill = Transaction(account, "ORDER_FILL", new JsonObject
+        {
+            ["orderID"] = (string)order["id"], ["instrument"] = instrument, ["units"] = S(-closing), ["price"] = S(fillPrice), ["pl"] = S(pl), ["financing"] = "0", ["commission"] = "0",
+            ["accountBalance"] = S(account.Balance), ["reason"] = "MARKET_ORDER_TRADE_CLOSE", [left == 0 ? "tradesClosed" : "tradeReduced"] = left == 0 ? new JsonArray(closed) : closed
+        });
+        return (200, new JsonObject
+        {
+            ["orderCreateTransaction"] = order.DeepClone(), ["orderFillTransaction"] = fill.DeepClone(),
+            ["relatedTransactionIDs"] = new JsonArray((string)order["id"], (string)fill["id"]), ["lastTransactionID"] = (string)fill["id"]
         });
     }
 

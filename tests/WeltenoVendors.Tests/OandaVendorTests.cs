@@ -170,6 +170,32 @@ public sealed class OandaVendorTests
     }
 
     [Fact]
+    public void ClosingAPositionBooksItsProfitOrLossIntoTheBalance()
+    {
+        var account = fixture.Connection.BusinessObjects.Accounts.Single();
+        var balance = account.Balance;
+        void OpenAndClose(double ask, double bid)
+        {
+            fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, ask - 0.5, 100, ask, 100);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Symbol("XAU_USD"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 2, TimeInForce = TimeInForce.GTC
+            }).Status);
+            OandaFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 2), "the position");
+            fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, bid, 100, bid + 0.5, 100);
+            var closed = Core.Instance.ClosePosition(fixture.Connection.BusinessObjects.Positions.Single(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 2));
+            Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+            OandaFixture.WaitFor(() => !fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 2), "the position to close");
+        }
+
+        // 2 ounces bought at 2050.60, sold at 2060.10: +19; then bought at 2060.60, sold at 2051.10: -19 (the balance as it was)
+        OpenAndClose(2050.60, 2060.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - (balance + 19)) < 1e-6, $"the profit in the balance ({account.Balance})");
+        OpenAndClose(2060.60, 2051.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - balance) < 1e-6, $"the loss in the balance ({account.Balance})");
+    }
+
+    [Fact]
     public void MarketOrderWithoutAPriceIsRefusedWithTheBrokersMessage()
     {
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
