@@ -1,8 +1,10 @@
 // Stands in for: the US broker's REST service (user principal, instrument search, price history, accounts with
-// balances and positions, orders: place/replace/cancel/list) and its JSON streamer (login, SUBS, data pushes), for
-// 056's AmeritradeRestClient and vendor. Every REST call must carry the bearer token. The client's REST paths and
-// query names are hidden strings in this build (markers), so the caller hands this server the paths and names the
-// client sends (Routes); the server itself computes every answer from the data it holds.
+// balances and positions, orders: place/replace/cancel/list; mended: a market order fills at once at the last
+// level-one quote published, at its ask or bid, into the position and the cash, where it was only kept) and its JSON
+// streamer (login, SUBS, data pushes), for 056's AmeritradeRestClient and vendor. Every REST call must carry the
+// bearer token. The client's REST paths and query names (and the market order type and sell instructions) are hidden
+// strings in this build (markers), so the caller hands this server the paths and names the client sends (Routes);
+// the server itself computes every answer from the data it holds.
 using System.Collections.Concurrent;
 using System.Net;
 using ExchangeServers;
@@ -16,7 +18,8 @@ public sealed class TDAmeritradeBroker : LocalServer
     public sealed class RouteNames
     {
         public string UserPrincipal, Instruments, Accounts, AccountsPrefix, OrdersInfix, PlaceSuffix, HistoryPrefix, HistorySuffix;
-        public string SymbolKey, ProjectionKey, FieldsKey, StartKey, EndKey, LoginCommand;
+        public string SymbolKey, ProjectionKey, FieldsKey, StartKey, EndKey, LoginCommand, MarketType;
+        public string[] SellInstructions = Array.Empty<string>();
     }
 
     public sealed record Candle(DateTime Time, double Open, double High, double Low, double Close, long Volume);
@@ -37,6 +40,7 @@ public sealed class TDAmeritradeBroker : LocalServer
     public ConcurrentDictionary<long, JObject> Orders { get; } = new();
     public ConcurrentQueue<string> Requests { get; } = new();
     public ConcurrentDictionary<string, string> Subscriptions { get; } = new();
+    private readonly ConcurrentDictionary<string, (double Bid, double Ask)> quotes = new();
 
     public Dictionary<string, JObject> Fundamentals { get; } = new();
 
@@ -49,6 +53,8 @@ public sealed class TDAmeritradeBroker : LocalServer
     /// <summary>Sends one data entry of a service to every streamer session; returns how many got it.</summary>
     public int Publish(string service, JObject content)
     {
+        if (service == "LEVELONE_QUOTES" && content["BID"] != null && content["ASK"] != null)
+            quotes[(string)content["symbol"]] = ((double)content["BID"], (double)content["ASK"]);
         var text = new JObject { ["data"] = new JArray(new JObject { ["service"] = service, ["command"] = "SUBS", ["timestamp"] = 0, ["content"] = new JArray(content) }) }.ToString();
         var n = 0;
         foreach (var s in Sessions) { s.Send(text); n++; }
@@ -101,6 +107,21 @@ public sealed class TDAmeritradeBroker : LocalServer
             order["orderId"] = nextOrderId++;
             order["accountId"] = AccountId;
             Orders[(long)order["orderId"]] = order;
+            var leg = order["orderLegCollection"]?[0];
+            if ((string)order["orderType"] == Routes.MarketType && leg != null && quotes.TryGetValue((string)leg["instrument"]["symbol"], out var quote))
+            {
+                // a market order fills at once at the quote's ask (buy) or bid (sell), into the position and the cash
+                var symbol = (string)leg["instrument"]["symbol"];
+                var sell = Routes.SellInstructions.Contains((string)leg["instruction"]);
+                double signed = sell ? -(double)leg["quantity"] : (double)leg["quantity"], price = sell ? quote.Bid : quote.Ask;
+                var (held, shorted, average) = Positions.GetValueOrDefault(symbol);
+                double net = held - shorted, now = net + signed;
+                average = net == 0 || Math.Sign(now) != Math.Sign(net) ? price : Math.Sign(signed) == Math.Sign(net) ? (net * average + signed * price) / now : average;
+                if (now == 0) Positions.Remove(symbol); else Positions[symbol] = (Math.Max(now, 0), Math.Max(-now, 0), average);
+                Cash -= signed * price;
+                order["status"] = "FILLED";
+                order["filledQuantity"] = Math.Abs(signed);
+            }
             return new HttpResponseData(201, string.Empty);
         }
 

@@ -32,6 +32,7 @@ public sealed class BrokerFixture : IDisposable
         r.UserPrincipal = a.k.넌냗(); r.Instruments = a.k.넌냐(); r.Accounts = a.k.넌냿(); r.AccountsPrefix = a.k.넌넊();
         r.OrdersInfix = a.k.넌냒(); r.PlaceSuffix = a.k.넌냃(); r.HistoryPrefix = a.k.넌냦(); r.HistorySuffix = a.k.넌냳();
         r.SymbolKey = a.k.넌낓(); r.ProjectionKey = a.k.넌낻(); r.FieldsKey = a.k.넌낔(); r.StartKey = a.k.넌낖(); r.EndKey = a.k.넌넃(); r.LoginCommand = a.metodsAndReqsNames.login;
+        r.MarketType = Constants.OrderTypeMarket; r.SellInstructions = new[] { a.k.낒넉(), a.k.낒낥(), a.k.낒낼(), a.k.낒냥() };
 
         Exchange = Vendor.GetExchanges(CancellationToken.None)[0].Id;
         Server.AddInstrument("MSFT", Exchange, "EQUITY", "Microsoft Corp", 384.3, 245.6);
@@ -105,7 +106,7 @@ public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
         var account = BrokerFixture.Create<Account>(new MessageAccount { AccountId = f.Server.AccountId }, null);
         var placed = f.Vendor.PlaceOrder(new PlaceOrderRequestParameters
         {
-            Account = account, SymbolId = "MSFT", Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5
+            Account = account, SymbolId = "MSFT", Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 300, Quantity = 5
         });
         Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
         var order = Assert.Single(f.Server.Orders.Values);
@@ -118,6 +119,26 @@ public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
         Assert.Equal(TradingOperationResultStatus.Success, f.Vendor.CancelOrder(cancel).Status);
         Assert.Empty(f.Server.Orders);
         Assert.Equal(TradingOperationResultStatus.Failure, f.Vendor.CancelOrder(cancel).Status);
+    }
+
+    [Fact]
+    public void MarketOrderFillsAtTheQuoteIntoThePositionAndTheCash()
+    {
+        f.Server.Cash = 10000;
+        f.Server.Positions.Remove("MSFT");
+        f.Server.Publish("LEVELONE_QUOTES", new JObject { ["symbol"] = "MSFT", ["BID"] = 371.1, ["ASK"] = 371.3, ["BID_SIZE"] = 300, ["ASK_SIZE"] = 200 });
+        f.Vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
+        var placed = f.Vendor.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Account = BrokerFixture.Create<Account>(new MessageAccount { AccountId = f.Server.AccountId }, null),
+            SymbolId = "MSFT", Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5
+        });
+        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+        f.Server.Orders.Clear();
+
+        var position = Assert.Single(f.Vendor.GetPositions(CancellationToken.None));
+        Assert.Equal(("MSFT", Side.Buy, 5.0, 371.3), (position.SymbolId, position.Side, position.Quantity, position.OpenPrice));
+        Assert.Equal(10000 - 5 * 371.3, Assert.Single(f.Vendor.GetAccounts(CancellationToken.None)).Balance, 6);
     }
 
     [Fact]
