@@ -3,7 +3,9 @@
 // price of each instrument, pending orders, open trades and the transactions:
 //   GET  /v3/accounts, /v3/accounts/{id}/summary, /v3/accounts/{id}/instruments, /v3/accounts/{id}/changes
 //   GET  /v3/instruments/{instrument}/candles?price=B|A|M&granularity=&from=&to=   (held candles in [from, to))
-//   POST /v3/accounts/{id}/orders       MARKET fills at once at the last ask (buy) or bid (sell) and opens a trade;
+//   POST /v3/accounts/{id}/orders       MARKET fills at once at the last ask (buy) or bid (sell) and opens a trade
+//                                       (mended: on a netting account it first reduces the opposite trades, oldest
+//                                       first, their P/L into the balance; it opened a trade beside them);
 //                                       (mended: so does a LIMIT its price reaches at the last price; it waited)
 //                                       LIMIT, STOP, MARKET_IF_TOUCHED wait as pending orders; an unknown instrument
 //                                       or a market order with no price is refused (400, errorMessage)
@@ -303,16 +305,31 @@ public sealed class OandaTestServer : IDisposable
         var marketOrder = Transaction(account, type + "_ORDER", fields);
         var fillPrice = units > 0 ? price.Ask : price.Bid;
         var tradeId = (lastTransactionId + 1).ToString(CultureInfo.InvariantCulture);
-        var fill = Transaction(account, "ORDER_FILL", new JsonObject
+        var fillFields = new JsonObject
         {
-            ["orderID"] = (string)marketOrder["id"], ["instrument"] = instrument, ["units"] = S(units), ["price"] = S(fillPrice), ["pl"] = "0", ["financing"] = "0", ["commission"] = "0",
-            ["accountBalance"] = S(account.Balance), ["reason"] = type + "_ORDER", ["tradeOpened"] = new JsonObject { ["tradeID"] = tradeId, ["units"] = S(units) }
-        });
-        account.Trades.Add(new JsonObject
-        {
-            ["id"] = tradeId, ["instrument"] = instrument, ["price"] = S(fillPrice), ["openTime"] = (string)fill["time"], ["initialUnits"] = S(units), ["currentUnits"] = S(units),
-            ["realizedPL"] = "0", ["unrealizedPL"] = "0", ["financing"] = "0", ["state"] = "OPEN"
-        });
+            ["orderID"] = (string)marketOrder["id"], ["instrument"] = instrument, ["units"] = S(units), ["price"] = S(fillPrice), ["financing"] = "0", ["commission"] = "0", ["reason"] = type + "_ORDER"
+        };
+        // a netting account's order first reduces the instrument's opposite trades, oldest first; the rest opens a trade
+        double pl = 0, opening = units;
+        if (!account.Hedging)
+            foreach (var open in account.Trades.Where(t => (string)t["instrument"] == instrument && Math.Sign(D(t["currentUnits"])) == -Math.Sign(units)).ToList())
+                if (opening != 0)
+                {
+                    var closing = Math.Sign(D(open["currentUnits"])) * Math.Min(Math.Abs(D(open["currentUnits"])), Math.Abs(opening));
+                    pl += Reduce(account, open, closing, fillPrice, fillFields);
+                    opening += closing;
+                }
+        fillFields["pl"] = S(pl);
+        fillFields["accountBalance"] = S(account.Balance);
+        if (opening != 0)
+            fillFields["tradeOpened"] = new JsonObject { ["tradeID"] = tradeId, ["units"] = S(opening) };
+        var fill = Transaction(account, "ORDER_FILL", fillFields);
+        if (opening != 0)
+            account.Trades.Add(new JsonObject
+            {
+                ["id"] = tradeId, ["instrument"] = instrument, ["price"] = S(fillPrice), ["openTime"] = (string)fill["time"], ["initialUnits"] = S(opening), ["currentUnits"] = S(opening),
+                ["realizedPL"] = "0", ["unrealizedPL"] = "0", ["financing"] = "0", ["state"] = "OPEN"
+            });
         return (201, new JsonObject
         {
             ["orderCreateTransaction"] = marketOrder.DeepClone(), ["orderFillTransaction"] = fill.DeepClone(),
@@ -324,34 +341,48 @@ public sealed class OandaTestServer : IDisposable
     private (int, JsonObject) Close(Account account, JsonObject trade, string units)
     {
         var instrument = (string)trade["instrument"];
-        var current = double.Parse((string)trade["currentUnits"], CultureInfo.InvariantCulture);
+        var current = D(trade["currentUnits"]);
         if (!prices.TryGetValue(instrument, out var price))
             return (400, new JsonObject { ["errorCode"] = "MARKET_HALTED", ["errorMessage"] = "The market is halted", ["lastTransactionID"] = lastTransactionId.ToString(CultureInfo.InvariantCulture) });
         var closing = units is null or "ALL" ? current : Math.Sign(current) * Math.Min(Math.Abs(current), double.Parse(units, CultureInfo.InvariantCulture));
         var fillPrice = current > 0 ? price.Bid : price.Ask;
-        var pl = closing * (fillPrice - double.Parse((string)trade["price"], CultureInfo.InvariantCulture));
-        account.Balance += pl;
-        var left = current - closing;
-        if (left == 0)
-            account.Trades.Remove(trade);
-        else
-            trade["currentUnits"] = S(left);
         var order = Transaction(account, "MARKET_ORDER", new JsonObject
         {
             ["instrument"] = instrument, ["units"] = S(-closing), ["timeInForce"] = "FOK", ["positionFill"] = "REDUCE_ONLY", ["reason"] = "TRADE_CLOSE",
             ["tradeClose"] = new JsonObject { ["tradeID"] = (string)trade["id"], ["units"] = units ?? "ALL" }
         });
-        var closed = new JsonObject { ["tradeID"] = (string)trade["id"], ["units"] = S(-closing), ["realizedPL"] = S(pl), ["financing"] = "0" };
-        var fill = Transaction(account, "ORDER_FILL", new JsonObject
+        var fillFields = new JsonObject
         {
-            ["orderID"] = (string)order["id"], ["instrument"] = instrument, ["units"] = S(-closing), ["price"] = S(fillPrice), ["pl"] = S(pl), ["financing"] = "0", ["commission"] = "0",
-            ["accountBalance"] = S(account.Balance), ["reason"] = "MARKET_ORDER_TRADE_CLOSE", [left == 0 ? "tradesClosed" : "tradeReduced"] = left == 0 ? new JsonArray(closed) : closed
-        });
+            ["orderID"] = (string)order["id"], ["instrument"] = instrument, ["units"] = S(-closing), ["price"] = S(fillPrice), ["financing"] = "0", ["commission"] = "0", ["reason"] = "MARKET_ORDER_TRADE_CLOSE"
+        };
+        fillFields["pl"] = S(Reduce(account, trade, closing, fillPrice, fillFields));
+        fillFields["accountBalance"] = S(account.Balance);
+        var fill = Transaction(account, "ORDER_FILL", fillFields);
         return (200, new JsonObject
         {
             ["orderCreateTransaction"] = order.DeepClone(), ["orderFillTransaction"] = fill.DeepClone(),
             ["relatedTransactionIDs"] = new JsonArray((string)order["id"], (string)fill["id"]), ["lastTransactionID"] = (string)fill["id"]
         });
+    }
+
+    /// <summary>Takes units (signed as the trade's) off a trade at the price: its P/L into the balance, the fill's tradesClosed or tradeReduced.</summary>
+    private static double Reduce(Account account, JsonObject trade, double closing, double price, JsonObject fill)
+    {
+        var current = D(trade["currentUnits"]);
+        var pl = closing * (price - D(trade["price"]));
+        account.Balance += pl;
+        var entry = new JsonObject { ["tradeID"] = (string)trade["id"], ["units"] = S(-closing), ["realizedPL"] = S(pl), ["financing"] = "0" };
+        if (closing == current)
+        {
+            account.Trades.Remove(trade);
+            ((JsonArray)(fill["tradesClosed"] ??= new JsonArray())).Add(entry);
+        }
+        else
+        {
+            trade["currentUnits"] = S(current - closing);
+            fill["tradeReduced"] = entry;
+        }
+        return pl;
     }
 
     /// <summary>A new transaction of the account: stored and written to the account's transaction streams.</summary>
@@ -469,6 +500,8 @@ public sealed class OandaTestServer : IDisposable
         var t = DateTime.Parse(time, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal);
         return t >= from && t <= to;
     }
+
+    private static double D(JsonNode node) => double.Parse((string)node, CultureInfo.InvariantCulture);
 
     private static string S(double value) => value.ToString("0.#####", CultureInfo.InvariantCulture);
 

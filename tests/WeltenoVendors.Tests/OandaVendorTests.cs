@@ -196,6 +196,34 @@ public sealed class OandaVendorTests
     }
 
     [Fact]
+    public void OnTheNettingAccountASellReducesTheLongsAndBooksTheirProfitOrLoss()
+    {
+        var account = fixture.Connection.BusinessObjects.Accounts.Single();
+        var balance = account.Balance;
+        double Net() => fixture.Connection.BusinessObjects.Positions.Where(p => p.Symbol.Id == "XAU_USD").Sum(p => p.Side == Side.Buy ? p.Quantity : -p.Quantity);
+        void Trade(Side side, double quantity, double price)
+        {
+            fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, price, 100, price, 100);
+            var target = Net() + (side == Side.Buy ? quantity : -quantity);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Symbol("XAU_USD"), Account = account, Side = side, OrderTypeId = OrderType.Market, Quantity = quantity, TimeInForce = TimeInForce.GTC
+            }).Status);
+            OandaFixture.WaitFor(() => Net() == target, $"the position after the {side}");
+        }
+
+        // the gold longs these tests leave were bought at 2050.60, so whichever a sell reduces first gains 9.50 an ounce at 2060.10
+        Trade(Side.Buy, 2, 2050.60);
+        var held = Net();
+        Trade(Side.Sell, held, 2060.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - (balance + 9.5 * held)) < 1e-6, $"the profit in the balance ({account.Balance})");
+        Trade(Side.Buy, held, 2050.60);
+        Trade(Side.Sell, held, 2041.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - balance) < 1e-6, $"the loss in the balance ({account.Balance})");
+        Assert.DoesNotContain(fixture.Connection.BusinessObjects.Positions, p => p.Symbol.Id == "XAU_USD");
+    }
+
+    [Fact]
     public void MarketOrderWithoutAPriceIsRefusedWithTheBrokersMessage()
     {
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
