@@ -5,8 +5,8 @@
 //   GET  /v3/instruments/{instrument}/candles?price=B|A|M&granularity=&from=&to=   (held candles in [from, to))
 //   POST /v3/accounts/{id}/orders       MARKET fills at once at the last ask (buy) or bid (sell) and opens a trade
 //                                       (mended: on a netting account it first reduces the opposite trades, oldest
-//                                       first, their P/L into the balance; it opened a trade beside them);
-//                                       (mended: so does a LIMIT its price reaches at the last price; it waited)
+//                                       first, their P/L into the balance; it opened a trade beside them); so does
+//                                       a LIMIT its price reaches at the last price (mended: it waited); other
 //                                       LIMIT, STOP, MARKET_IF_TOUCHED wait as pending orders; an unknown instrument
 //                                       or a market order with no price is refused (400, errorMessage)
 //   GET  /v3/accounts/{id}/pendingOrders, /v3/accounts/{id}/orders/{orderId}, /v3/accounts/{id}/openTrades,
