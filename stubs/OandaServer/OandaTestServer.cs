@@ -3,12 +3,17 @@
 // price of each instrument, pending orders, open trades and the transactions:
 //   GET  /v3/accounts, /v3/accounts/{id}/summary, /v3/accounts/{id}/instruments, /v3/accounts/{id}/changes
 //   GET  /v3/instruments/{instrument}/candles?price=B|A|M&granularity=&from=&to=   (held candles in [from, to))
-//   POST /v3/accounts/{id}/orders       MARKET fills at once at the last ask (buy) or bid (sell) and opens a trade;
+//   POST /v3/accounts/{id}/orders       MARKET fills at once at the last ask (buy) or bid (sell) and opens a trade
+//                                       (mended: on a netting account it first reduces the opposite trades, oldest
+//                                       first, their P/L into the balance; it opened a trade beside them); so does
+//                                       a LIMIT its price reaches at the last price (mended: it waited); other
 //                                       LIMIT, STOP, MARKET_IF_TOUCHED wait as pending orders; an unknown instrument
 //                                       or a market order with no price is refused (400, errorMessage)
 //   GET  /v3/accounts/{id}/pendingOrders, /v3/accounts/{id}/orders/{orderId}, /v3/accounts/{id}/openTrades,
 //        /v3/accounts/{id}/trades/{tradeId}
 //   PUT  /v3/accounts/{id}/orders/{orderId}/cancel
+//   PUT  /v3/accounts/{id}/trades/{tradeId}/close  (mended: was not served) all or some units at the bid or ask, the
+//                                       P/L into the balance and the fill's tradesClosed / tradeReduced
 //   GET  /v3/accounts/{id}/transactions (pages of ids) and /v3/accounts/{id}/transactions/idrange?from=&to=
 //   GET  /v3/accounts/{id}/pricing/stream?instruments=A,B  and  /v3/accounts/{id}/transactions/stream: open responses,
 //        one JSON object per line; prices are written as PublishPrice is called, transactions as they happen.
@@ -225,6 +230,11 @@ public sealed class OandaTestServer : IDisposable
                 case ("GET", "openTrades", 1):
                 case ("GET", "trades", 1):
                     return (200, new JsonObject { ["trades"] = new JsonArray(account.Trades.Select(t => t.DeepClone()).ToArray()), ["lastTransactionID"] = last });
+                case ("PUT", "trades", 3) when path[2] == "close":
+                    var open = account.Trades.FirstOrDefault(t => (string)t["id"] == path[1]);
+                    return open == null
+                        ? (404, new JsonObject { ["errorMessage"] = "The Trade specified does not exist" })
+                        : Close(account, open, (string)JsonNode.Parse(body ?? "{}")?["units"]);
                 case ("GET", "trades", 2):
                     var trade = account.Trades.FirstOrDefault(t => (string)t["id"] == path[1]);
                     return trade == null
@@ -275,7 +285,9 @@ public sealed class OandaTestServer : IDisposable
         if (type != "MARKET" && (string)order["timeInForce"] == "GTD")
             fields["gtdTime"] = order["gtdTime"]?.DeepClone();
 
-        if (type != "MARKET")
+        // a limit order its price reaches at the current price fills at once, as a market order does
+        if (type != "MARKET" && !(type == "LIMIT" && fields["price"] != null && prices.TryGetValue(instrument, out var quote)
+            && (units > 0 ? quote.Ask <= double.Parse((string)fields["price"], CultureInfo.InvariantCulture) : quote.Bid >= double.Parse((string)fields["price"], CultureInfo.InvariantCulture))))
         {
             var created = Transaction(account, type + "_ORDER", fields);
             account.Orders.Add(OrderOf(created));
@@ -288,25 +300,89 @@ public sealed class OandaTestServer : IDisposable
             return (400, new JsonObject { ["orderRejectTransaction"] = reject.DeepClone(), ["errorCode"] = "MARKET_HALTED", ["errorMessage"] = "The market is halted", ["lastTransactionID"] = (string)reject["id"] });
         }
 
-        fields["timeInForce"] = "FOK";
-        var marketOrder = Transaction(account, "MARKET_ORDER", fields);
+        if (type == "MARKET")
+            fields["timeInForce"] = "FOK";
+        var marketOrder = Transaction(account, type + "_ORDER", fields);
         var fillPrice = units > 0 ? price.Ask : price.Bid;
         var tradeId = (lastTransactionId + 1).ToString(CultureInfo.InvariantCulture);
-        var fill = Transaction(account, "ORDER_FILL", new JsonObject
+        var fillFields = new JsonObject
         {
-            ["orderID"] = (string)marketOrder["id"], ["instrument"] = instrument, ["units"] = S(units), ["price"] = S(fillPrice), ["pl"] = "0", ["financing"] = "0", ["commission"] = "0",
-            ["accountBalance"] = S(account.Balance), ["reason"] = "MARKET_ORDER", ["tradeOpened"] = new JsonObject { ["tradeID"] = tradeId, ["units"] = S(units) }
-        });
-        account.Trades.Add(new JsonObject
-        {
-            ["id"] = tradeId, ["instrument"] = instrument, ["price"] = S(fillPrice), ["openTime"] = (string)fill["time"], ["initialUnits"] = S(units), ["currentUnits"] = S(units),
-            ["realizedPL"] = "0", ["unrealizedPL"] = "0", ["financing"] = "0", ["state"] = "OPEN"
-        });
+            ["orderID"] = (string)marketOrder["id"], ["instrument"] = instrument, ["units"] = S(units), ["price"] = S(fillPrice), ["financing"] = "0", ["commission"] = "0", ["reason"] = type + "_ORDER"
+        };
+        // a netting account's order first reduces the instrument's opposite trades, oldest first; the rest opens a trade
+        double pl = 0, opening = units;
+        if (!account.Hedging)
+            foreach (var open in account.Trades.Where(t => (string)t["instrument"] == instrument && Math.Sign(D(t["currentUnits"])) == -Math.Sign(units)).ToList())
+                if (opening != 0)
+                {
+                    var closing = Math.Sign(D(open["currentUnits"])) * Math.Min(Math.Abs(D(open["currentUnits"])), Math.Abs(opening));
+                    pl += Reduce(account, open, closing, fillPrice, fillFields);
+                    opening += closing;
+                }
+        fillFields["pl"] = S(pl);
+        fillFields["accountBalance"] = S(account.Balance);
+        if (opening != 0)
+            fillFields["tradeOpened"] = new JsonObject { ["tradeID"] = tradeId, ["units"] = S(opening) };
+        var fill = Transaction(account, "ORDER_FILL", fillFields);
+        if (opening != 0)
+            account.Trades.Add(new JsonObject
+            {
+                ["id"] = tradeId, ["instrument"] = instrument, ["price"] = S(fillPrice), ["openTime"] = (string)fill["time"], ["initialUnits"] = S(opening), ["currentUnits"] = S(opening),
+                ["realizedPL"] = "0", ["unrealizedPL"] = "0", ["financing"] = "0", ["state"] = "OPEN"
+            });
         return (201, new JsonObject
         {
             ["orderCreateTransaction"] = marketOrder.DeepClone(), ["orderFillTransaction"] = fill.DeepClone(),
             ["relatedTransactionIDs"] = new JsonArray((string)marketOrder["id"], (string)fill["id"]), ["lastTransactionID"] = (string)fill["id"]
         });
+    }
+
+    /// <summary>Closes the trade ("ALL") or some of its units at the bid (long) or ask (short); its P/L goes into the balance.</summary>
+    private (int, JsonObject) Close(Account account, JsonObject trade, string units)
+    {
+        var instrument = (string)trade["instrument"];
+        var current = D(trade["currentUnits"]);
+        if (!prices.TryGetValue(instrument, out var price))
+            return (400, new JsonObject { ["errorCode"] = "MARKET_HALTED", ["errorMessage"] = "The market is halted", ["lastTransactionID"] = lastTransactionId.ToString(CultureInfo.InvariantCulture) });
+        var closing = units is null or "ALL" ? current : Math.Sign(current) * Math.Min(Math.Abs(current), double.Parse(units, CultureInfo.InvariantCulture));
+        var fillPrice = current > 0 ? price.Bid : price.Ask;
+        var order = Transaction(account, "MARKET_ORDER", new JsonObject
+        {
+            ["instrument"] = instrument, ["units"] = S(-closing), ["timeInForce"] = "FOK", ["positionFill"] = "REDUCE_ONLY", ["reason"] = "TRADE_CLOSE",
+            ["tradeClose"] = new JsonObject { ["tradeID"] = (string)trade["id"], ["units"] = units ?? "ALL" }
+        });
+        var fillFields = new JsonObject
+        {
+            ["orderID"] = (string)order["id"], ["instrument"] = instrument, ["units"] = S(-closing), ["price"] = S(fillPrice), ["financing"] = "0", ["commission"] = "0", ["reason"] = "MARKET_ORDER_TRADE_CLOSE"
+        };
+        fillFields["pl"] = S(Reduce(account, trade, closing, fillPrice, fillFields));
+        fillFields["accountBalance"] = S(account.Balance);
+        var fill = Transaction(account, "ORDER_FILL", fillFields);
+        return (200, new JsonObject
+        {
+            ["orderCreateTransaction"] = order.DeepClone(), ["orderFillTransaction"] = fill.DeepClone(),
+            ["relatedTransactionIDs"] = new JsonArray((string)order["id"], (string)fill["id"]), ["lastTransactionID"] = (string)fill["id"]
+        });
+    }
+
+    /// <summary>Takes units (signed as the trade's) off a trade at the price: its P/L into the balance, the fill's tradesClosed or tradeReduced.</summary>
+    private static double Reduce(Account account, JsonObject trade, double closing, double price, JsonObject fill)
+    {
+        var current = D(trade["currentUnits"]);
+        var pl = closing * (price - D(trade["price"]));
+        account.Balance += pl;
+        var entry = new JsonObject { ["tradeID"] = (string)trade["id"], ["units"] = S(-closing), ["realizedPL"] = S(pl), ["financing"] = "0" };
+        if (closing == current)
+        {
+            account.Trades.Remove(trade);
+            ((JsonArray)(fill["tradesClosed"] ??= new JsonArray())).Add(entry);
+        }
+        else
+        {
+            trade["currentUnits"] = S(current - closing);
+            fill["tradeReduced"] = entry;
+        }
+        return pl;
     }
 
     /// <summary>A new transaction of the account: stored and written to the account's transaction streams.</summary>
@@ -424,6 +500,8 @@ public sealed class OandaTestServer : IDisposable
         var t = DateTime.Parse(time, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal);
         return t >= from && t <= to;
     }
+
+    private static double D(JsonNode node) => double.Parse((string)node, CultureInfo.InvariantCulture);
 
     private static string S(double value) => value.ToString("0.#####", CultureInfo.InvariantCulture);
 

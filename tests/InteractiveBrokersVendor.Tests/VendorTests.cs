@@ -60,6 +60,17 @@ public sealed class VendorTests : IDisposable
     }
 
     [Fact]
+    public void NewQuoteSubscriber_GetsTheQuoteAtTheCurrentMark()
+    {
+        server.Mark(server.Instruments[0].ConId, 200);
+        Assert.True(Connect(server.Port).Connect().Success);
+        var quotes = new BlockingCollection<Quote>();
+        Aapl().NewQuote += (_, q) => quotes.Add(q);
+        Assert.True(quotes.TryTake(out var quote, 60000));
+        Assert.Equal((199.99, 200.01), (quote.Bid, quote.Ask));
+    }
+
+    [Fact]
     public void PortfolioLotsOnSeveralExchanges_JoinIntoOneSmartPosition()
     {
         var aapl = server.Instruments[0];
@@ -171,6 +182,22 @@ public sealed class VendorTests : IDisposable
         Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Length == 0, 60000), "the position closed");
         lock (server.Portfolio)
             Assert.Equal(0, server.Portfolio.Where(l => l.Account == "DU100002").Sum(l => l.Position));
+    }
+
+    [Fact]
+    public void PartlyClosedPosition_KeepsItsOpenPrice()
+    {
+        Assert.True(Connect(server.Port).Connect().Success);
+        TradingOperationResult Market(Side side, double quantity) => Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = Aapl(), Account = connection.BusinessObjects.GetAccount("DU100001"), Side = side, OrderTypeId = OrderType.Market, Quantity = quantity
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, Market(Side.Buy, 10).Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 10), 60000), "the position");
+        // 10 bought at the ask, 190.26; 4 sold at the bid, 190.24: 6 left, still opened at 190.26
+        Assert.Equal(TradingOperationResultStatus.Success, Market(Side.Sell, 4).Status);
+        Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 6), 60000), "the reduced position");
+        Assert.Equal(190.26, connection.BusinessObjects.Positions.Single().OpenPrice, 6);
     }
 
     [Fact]

@@ -154,6 +154,76 @@ public sealed class OandaVendorTests
     }
 
     [Fact]
+    public void LimitBuyAboveTheAskFillsAtOnceAtTheAsk()
+    {
+        fixture.Server.PublishPrice("EUR_USD", DateTime.UtcNow, 1.08501, 1_000_000, 1.08512, 2_000_000);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("EUR_USD"), Account = fixture.Connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+            OrderTypeId = OrderType.Limit, Price = 1.0900, Quantity = 1000, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+
+        OandaFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "EUR_USD"), "the position");
+        Assert.Equal((1.08512, 1000d), fixture.Connection.BusinessObjects.Positions.Where(p => p.Symbol.Id == "EUR_USD").Select(p => (p.OpenPrice, p.Quantity)).Single());
+        Assert.Empty(fixture.Server.PendingOrders(OandaFixture.AccountId));
+    }
+
+    [Fact]
+    public void ClosingAPositionBooksItsProfitOrLossIntoTheBalance()
+    {
+        var account = fixture.Connection.BusinessObjects.Accounts.Single();
+        var balance = account.Balance;
+        void OpenAndClose(double ask, double bid)
+        {
+            fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, ask - 0.5, 100, ask, 100);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Symbol("XAU_USD"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 2, TimeInForce = TimeInForce.GTC
+            }).Status);
+            OandaFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 2), "the position");
+            fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, bid, 100, bid + 0.5, 100);
+            var closed = Core.Instance.ClosePosition(fixture.Connection.BusinessObjects.Positions.Single(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 2));
+            Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+            OandaFixture.WaitFor(() => !fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 2), "the position to close");
+        }
+
+        // 2 ounces bought at 2050.60, sold at 2060.10: +19; then bought at 2060.60, sold at 2051.10: -19 (the balance as it was)
+        OpenAndClose(2050.60, 2060.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - (balance + 19)) < 1e-6, $"the profit in the balance ({account.Balance})");
+        OpenAndClose(2060.60, 2051.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - balance) < 1e-6, $"the loss in the balance ({account.Balance})");
+    }
+
+    [Fact]
+    public void OnTheNettingAccountASellReducesTheLongsAndBooksTheirProfitOrLoss()
+    {
+        var account = fixture.Connection.BusinessObjects.Accounts.Single();
+        var balance = account.Balance;
+        double Net() => fixture.Connection.BusinessObjects.Positions.Where(p => p.Symbol.Id == "XAU_USD").Sum(p => p.Side == Side.Buy ? p.Quantity : -p.Quantity);
+        void Trade(Side side, double quantity, double price)
+        {
+            fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, price, 100, price, 100);
+            var target = Net() + (side == Side.Buy ? quantity : -quantity);
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Symbol("XAU_USD"), Account = account, Side = side, OrderTypeId = OrderType.Market, Quantity = quantity, TimeInForce = TimeInForce.GTC
+            }).Status);
+            OandaFixture.WaitFor(() => Net() == target, $"the position after the {side}");
+        }
+
+        // the gold longs these tests leave were bought at 2050.60, so whichever a sell reduces first gains 9.50 an ounce at 2060.10
+        Trade(Side.Buy, 2, 2050.60);
+        var held = Net();
+        Trade(Side.Sell, held, 2060.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - (balance + 9.5 * held)) < 1e-6, $"the profit in the balance ({account.Balance})");
+        Trade(Side.Buy, held, 2050.60);
+        Trade(Side.Sell, held, 2041.10);
+        OandaFixture.WaitFor(() => Math.Abs(account.Balance - balance) < 1e-6, $"the loss in the balance ({account.Balance})");
+        Assert.DoesNotContain(fixture.Connection.BusinessObjects.Positions, p => p.Symbol.Id == "XAU_USD");
+    }
+
+    [Fact]
     public void MarketOrderWithoutAPriceIsRefusedWithTheBrokersMessage()
     {
         var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
