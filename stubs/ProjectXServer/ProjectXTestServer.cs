@@ -12,11 +12,12 @@
 //        rests and fills when a published quote reaches it), /api/Order/modify {accountId, orderId, size, limitPrice,
 //        stopPrice}, /api/Order/cancel {accountId, orderId} (an order that is no longer open is refused).
 //   Body field names are read regardless of case. Every request but the login needs "Authorization: Bearer {token}" (errorCode 401 otherwise).
+//   Each fill is booked into the account's position of the contract (mended: fills left the positions as they were).
 //   SignalR hubs (JSON via Newtonsoft): /hubs/market (Subscribe/UnsubscribeContractQuotes|Trades|MarketDepth(id);
 //   PublishQuote sends GatewayQuote(contractId, data), PublishTrade GatewayTrade(contractId, [trade]) and PublishDepth
 //   GatewayDepth(contractId, [entries]) to the subscribed connections; each fill also prints a trade) and /hubs/user
 //   (SubscribeAccounts, Subscribe/Unsubscribe Orders|Positions|Trades(accountId); an order's changes go out as
-//   GatewayUserOrder and its fills as GatewayUserTrade {action, data}); both need ?access_token={token}.
+//   GatewayUserOrder, its fills as GatewayUserTrade and the position they change as GatewayUserPosition {action, data}); both need ?access_token={token}.
 using System.Collections.Concurrent;
 using System.Net;
 using Microsoft.AspNetCore.Builder;
@@ -257,7 +258,35 @@ public sealed class ProjectXTestServer : IDisposable
             trades.Add(trade);
         SendUser("trades:" + order["accountId"], "GatewayUserTrade", 0, trade);
         SendUser("orders:" + order["accountId"], "GatewayUserOrder", 1, order);
+        BookPosition(order, price);
         PublishTrade((string)order["contractId"], price, (decimal)order["size"], (int)order["side"]);
+    }
+
+    /// <summary>Books a fill into the account's position of the contract (netted; removed when flat) and sends it to the account's position subscribers.</summary>
+    private void BookPosition(JObject order, decimal price)
+    {
+        var fill = (double)order["size"] * ((int)order["side"] == 0 ? 1 : -1);
+        JObject position;
+        int action;
+        lock (positions)
+        {
+            position = positions.FirstOrDefault(p => (int)p["accountId"] == (int)order["accountId"] && (string)p["contractId"] == (string)order["contractId"]);
+            action = position == null ? 0 : 1;
+            position ??= new JObject { ["id"] = order["id"], ["accountId"] = order["accountId"], ["contractId"] = order["contractId"], ["creationTimestamp"] = DateTimeOffset.UtcNow, ["type"] = 1, ["size"] = 0d, ["averagePrice"] = 0d };
+            var held = (double)position["size"] * ((int)position["type"] == 1 ? 1 : -1);
+            var after = held + fill;
+            if (held == 0 || Math.Sign(held) == Math.Sign(fill))
+                position["averagePrice"] = (Math.Abs(held) * (double)position["averagePrice"] + Math.Abs(fill) * (double)price) / Math.Abs(after);
+            else if (Math.Sign(after) == Math.Sign(fill))
+                position["averagePrice"] = (double)price;
+            position["size"] = Math.Abs(after);
+            position["type"] = after < 0 ? 2 : 1;
+            if (after == 0)
+                (action, _) = (2, positions.Remove(position));
+            else if (action == 0)
+                positions.Add(position);
+        }
+        SendUser("positions:" + order["accountId"], "GatewayUserPosition", action, position);
     }
 
     /// <summary>The kept orders or trades of the request's account created in its [startTimestamp, endTimestamp] range.</summary>
