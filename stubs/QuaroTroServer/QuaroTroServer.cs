@@ -10,7 +10,9 @@
 // Private routes: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
 // (place, amend, cancel; answers [order]), GET {OrdersEndpoint} and {FillsEndpoint} (the orders and fills
 // timed in range, paged), GET {BalanceOperationsEndpoint} (the operations of the type in range), DELETE {CancelAllEndpoint}; other signed GETs answer
-// "ok". The profile carries its leverage per market (SetLeverage). A limit or stop order rests until Fill; a market order fills at once at the market's last price. Each change
+// "ok". The profile carries its leverage per market (SetLeverage). A limit or stop order rests until Fill; a market order fills at once against the market's last published order book
+// (from the best level on, the levels reduced), at its last price only where that side of the book is empty (mended: it
+// filled at the last price although a book was published). Each change
 // is pushed, as {"data":{profile fields, orders, positions, fills}}, on "{AccountChannel}{ChannelSeparator}<profile id>"
 // (subscribable by a session authorised with the private token). One position per market (netted); closing part of it
 // adds the gain to the balance.
@@ -237,7 +239,8 @@ public class QuavaBexTestServer : LocalServer
             return Refuse("size below the minimum order");
         var type = p.GetValueOrDefault("{OrderTypeParameter}");
         var marketId = (string)market["id"];
-        if (type == "market" && !lastPrices.ContainsKey(marketId))
+        var bookPrice = type == "market" ? TakeBook(marketId, p.GetValueOrDefault("{SideParameter}") == "long", size) : null;
+        if (type == "market" && bookPrice == null && !lastPrices.ContainsKey(marketId))
             return Refuse("no price to fill at");
         var order = new JsonObject
         {
@@ -249,13 +252,32 @@ public class QuavaBexTestServer : LocalServer
         var answer = (JsonObject)order.DeepClone();
         history.Add(order);
         if (type == "market")
-            FillOrder(order, lastPrices[marketId]);
+            FillOrder(order, bookPrice ?? lastPrices[marketId]);
         else
         {
             orders[(string)order["id"]] = order;
             Push(order);
         }
         return Result(new JsonArray(answer));
+    }
+
+    /// <summary>The average price a market order of the size takes from the market's last published book (buying the asks,
+    /// selling the bids, from the best level on, each level reduced by what it gives); null where that side is empty.</summary>
+    private double? TakeBook(string market, bool buy, double size)
+    {
+        if (lastPublications.GetValueOrDefault("{넁}:" + market)?["data"]?[buy ? "asks" : "bids"] is not JsonArray levels)
+            return null;
+        double left = size, cost = 0;
+        foreach (var level in levels.OfType<JsonArray>().Where(l => (double)l[1]! > 0).OrderBy(l => buy ? (double)l[0]! : -(double)l[0]!).ToList())
+        {
+            var taken = Math.Min(left, (double)level[1]!);
+            cost += taken * (double)level[0]!;
+            left -= taken;
+            level[1] = (double)level[1]! - taken;
+            if (left == 0)
+                break;
+        }
+        return left == size ? null : cost / (size - left);
     }
 
     private HttpResponseData Amend(IReadOnlyDictionary<string, string> p)

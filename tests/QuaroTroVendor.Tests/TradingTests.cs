@@ -104,6 +104,29 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
         QuaroTroTradingFixture.WaitFor(() => fixture.UsdBalance == before + 5, "the balance from the private stream");
     }
 
+    // close position's market order takes the published book's bids from the best level on (0.2 at 105, 0.3 at 104), not the
+    // last price; an empty book then leaves the other tests the last price
+    [Fact]
+    public void ClosePosition_TakesThePublishedBook()
+    {
+        var placed = fixture.PlaceLimit(Side.Buy, 100, 0.5);
+        WaitForOrder(placed.OrderId);
+        Assert.True(fixture.Server.Fill(placed.OrderId, 100));
+        QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) != null, "the position");
+        fixture.Server.Publish("{넁}:BTC-USD", System.Text.Json.Nodes.JsonNode.Parse("{\"data\":{\"timestamp\":1,\"sequence\":1,\"bids\":[[105,0.2],[104,1]],\"asks\":[[106,1]]}}"));
+        try
+        {
+            var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id), CloseQuantity = 0.5 });
+            Assert.Equal(TradingOperationResultStatus.Success, closed.Status);
+            QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) == null, "the position to close");
+            Assert.Equal(104.4, fixture.Connection.BusinessObjects.Trades.Last(t => t.Side == Side.Sell).Price, 9);
+        }
+        finally
+        {
+            fixture.Server.Publish("{넁}:BTC-USD", System.Text.Json.Nodes.JsonNode.Parse("{\"data\":{\"timestamp\":2,\"sequence\":2,\"bids\":[],\"asks\":[]}}"));
+        }
+    }
+
     // cancel: the exchange's cancel arrives via the private stream and the order leaves
     [Fact]
     public void LimitOrder_Cancelled_Leaves()
