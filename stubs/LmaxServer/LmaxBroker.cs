@@ -2,7 +2,8 @@
 // (public/security/login, logout), the session's event queue read by long poll (secure/events), subscriptions,
 // the instrument search in pages, account state, heartbeats, historic market data (gzip CSV files it writes from the
 // prices it was given, announced on the event queue and read at /history/…) and trading (place, cancel, amend stops,
-// close out). A market order fills at once at the current price; a limit or stop order works until cancelled. Each
+// close out). A market order fills at once at the current price, and so does a limit order its price crosses (mended: it
+// rested); any other limit or stop order works until cancelled. Each
 // fill is charged its instrument's commission on the balance (LmaxBroker.Exports.cs: the web site's exports).
 using System.Collections.Concurrent;
 using System.Globalization;
@@ -397,6 +398,8 @@ public sealed partial class LmaxBroker : IDisposable
                     }
                     Fill(session, order, quantity > 0 ? px.Ask : px.Bid);
                 }
+                else if (order.OrderType == OrderType.LIMIT_ORDER && prices.TryGetValue(instrumentId, out var top) && (quantity > 0 ? order.LimitPrice >= top.Ask : order.LimitPrice <= top.Bid))
+                    Fill(session, order, quantity > 0 ? top.Ask : top.Bid);
                 else
                     session.Events.Add(Event("order", order));
             }

@@ -116,6 +116,18 @@ public sealed class LmaxClientTests
     }
 
     [Fact]
+    public void LimitOrder_CrossingTheBook_FillsAtOnceAtTheAsk()
+    {
+        const long pair = 4100;
+        fixture.Broker.SetPrice(pair, 1.3000m, 1.3002m, Ms(DateTime.UtcNow));
+
+        Assert.True(fixture.Client.PlaceOrder(new LimitOrderSpecification("4001", pair, 1.3010m, 1m, TimeInForce.GoodTilCancelled, null, null), out string orderId), orderId);
+        Assert.Equal(1.3002m, fixture.WaitForMessage<Execution>(e => e.Order.InstructionId == "4001").Price);
+        Assert.Equal(1m, fixture.Broker.PositionOf(pair));
+        Assert.DoesNotContain("4001", fixture.Broker.WorkingOrders);
+    }
+
+    [Fact]
     public void LimitOrder_TakesNewStops_AndWorksUntilCancelled()
     {
         Assert.True(fixture.Client.PlaceOrder(new LimitOrderSpecification("2001", LmaxFixture.GbpUsd, 1.1m, 1m, TimeInForce.GoodTilCancelled, 0.002m, null), out string orderId), orderId);
