@@ -2,7 +2,8 @@
 // serves its symbol files. A small server on 127.0.0.1 (free port): WebSocket sessions carrying protobuf ClientMsg /
 // ServerMsg (one message per binary frame) and, on the same port, plain HTTP GETs of the symbol file listing, the
 // zipped CSV symbol files and the file-name corrections. It keeps users, accounts, contracts with a price each,
-// orders, fills and positions, and answers from them.
+// orders, fills and positions, and answers from them. A closing fill's realised P&L goes into the account's balance, sent
+// with the fill as its account summary (mended: the balance stayed as it was).
 using System.Collections.Concurrent;
 using System.IO.Compression;
 using System.Net;
@@ -54,6 +55,7 @@ public sealed class QUAREVIATestServer : IDisposable
     private readonly Dictionary<string, OrderStatus> orders = new();
     private readonly Dictionary<uint, (double qty, double avgPrice)> positions = new();
     private int orderCounter, tradeCounter;
+    private double balance = 100000;
 
     public QUAREVIATestServer()
     {
@@ -449,7 +451,7 @@ public sealed class QUAREVIATestServer : IDisposable
             }
         }
         if (subscription.AccountSummaryParameters != null)
-            reply.AccountSummaryStatuses.Add(new AccountSummaryStatus { AccountId = AccountId, Currency = "USD", CurrentBalance = 100000 });
+            reply.AccountSummaryStatuses.Add(new AccountSummaryStatus { AccountId = AccountId, Currency = "USD", CurrentBalance = this.balance });
         reply.TradeSnapshotCompletions.Add(new TradeSnapshotCompletion { SubscriptionId = subscription.Id, SubscriptionScopes = scopes });
         session.Send(reply);
     }
@@ -672,6 +674,7 @@ public sealed class QUAREVIATestServer : IDisposable
             this.AddFill(contract, buy ? qty : -qty, marketPrice);
             reply.OrderStatuses.Add(Copy(status, false));
             reply.PositionStatuses.Add(this.PositionStatusOf(contract.Metadata.ContractId, false));
+            reply.AccountSummaryStatuses.Add(new AccountSummaryStatus { AccountId = AccountId, Currency = "USD", CurrentBalance = this.balance });
         }
         else
             reply.OrderStatuses.Add(Copy(status, false));
@@ -699,6 +702,8 @@ public sealed class QUAREVIATestServer : IDisposable
     {
         var id = contract.Metadata.ContractId;
         this.positions.TryGetValue(id, out var position);
+        if (position.qty != 0 && Math.Sign(position.qty) != Math.Sign(signedQty))
+            this.balance += Math.Min(Math.Abs(position.qty), Math.Abs(signedQty)) * Math.Sign(position.qty) * (price - position.avgPrice) / contract.Metadata.TickSize * contract.Metadata.TickValue;
         double qty = position.qty + signedQty;
         double avg = Math.Sign(position.qty) == Math.Sign(signedQty) || position.qty == 0
             ? (position.qty * position.avgPrice + signedQty * price) / qty

@@ -136,6 +136,27 @@ public class QUAREVIAVendorTests : IClassFixture<QUAREVIAFixture>
         vendor.Disconnect();
     }
     [Fact]
+    public void ClosingFillBooksItsRealisedLossIntoTheBalance()
+    {
+        var (vendor, messages) = fixture.LoggedOn();
+        var account = QUAREVIAFixture.CoreObject<Account>(vendor.GetAccounts(CancellationToken.None).Single());
+        vendor.GetFutureContracts(new GetFutureContractsRequestParameters { Root = "F.US.CLE", ExchangeId = "XNYM" });
+        var symbol = QUAREVIAFixture.CoreObject<Symbol>(new MessageSymbol("F.US.CLEF26"));
+        vendor.OnConnected(CancellationToken.None);
+        var before = WaitFor<MessageAccount>(messages, a => a.Balance > 0).Balance;
+
+        // bought 2 at the ask 60.01, sold 2 at the bid 59.99: 2 ticks of 10 USD on 2 contracts lost
+        foreach (var side in new[] { Side.Buy, Side.Sell })
+            Assert.Equal(TradingOperationResultStatus.Success, vendor.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = account, Side = side, OrderTypeId = "Market", Quantity = 2, Price = double.NaN, TriggerPrice = double.NaN,
+                TimeInForce = TimeInForce.Day, AdditionalParameters = new List<SettingItem>(), CancellationToken = CancellationToken.None,
+            }).Status);
+        WaitFor<MessageAccount>(messages, a => Math.Abs(a.Balance - (before - 40)) < 1e-6);
+        vendor.Disconnect();
+    }
+
+    [Fact]
     public void OrderOfAnUnknownAccountIsRefusedWithTheServersText()
     {
         var (vendor, messages) = fixture.LoggedOn();
