@@ -13,7 +13,8 @@
 //        stopPrice}, /api/Order/cancel {accountId, orderId} (an order that is no longer open is refused).
 //   Body field names are read regardless of case. Every request but the login needs "Authorization: Bearer {token}" (errorCode 401 otherwise).
 //   Each fill is booked into the account's position of the contract (mended: fills left the positions as they were).
-//   SignalR hubs (JSON via Newtonsoft): /hubs/market (Subscribe/UnsubscribeContractQuotes|Trades|MarketDepth(id);
+//   SignalR hubs (JSON via Newtonsoft): /hubs/market (Subscribe/UnsubscribeContractQuotes|Trades|MarketDepth(id); a quote
+//   subscriber gets the contract's last published quote at once (mended: nothing until the next PublishQuote);
 //   PublishQuote sends GatewayQuote(contractId, data), PublishTrade GatewayTrade(contractId, [trade]) and PublishDepth
 //   GatewayDepth(contractId, [entries]) to the subscribed connections; each fill also prints a trade) and /hubs/user
 //   (SubscribeAccounts, Subscribe/Unsubscribe Orders|Positions|Trades(accountId); an order's changes go out as
@@ -47,6 +48,7 @@ public sealed class ProjectXTestServer : IDisposable
     private readonly List<JObject> orders = new();
     private readonly List<JObject> trades = new();
     private readonly ConcurrentDictionary<string, (decimal Bid, decimal Ask)> lastQuotes = new();
+    private readonly ConcurrentDictionary<string, JObject> lastQuoteData = new();
     private long nextOrderId = 1000, nextTradeId = 5000;
     internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> QuoteSubscribers = new();
     internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> TradeSubscribers = new();
@@ -104,6 +106,9 @@ public sealed class ProjectXTestServer : IDisposable
             });
     }
 
+    /// <summary>The contract's last published quote, which a new quote subscriber gets at once.</summary>
+    internal JObject LastQuote(string contractId) => lastQuoteData.GetValueOrDefault(contractId);
+
     public bool IsQuoteSubscribed(string contractId) => QuoteSubscribers.TryGetValue(contractId, out var c) && !c.IsEmpty;
 
     public bool IsTradeSubscribed(string contractId) => TradeSubscribers.TryGetValue(contractId, out var c) && !c.IsEmpty;
@@ -125,8 +130,6 @@ public sealed class ProjectXTestServer : IDisposable
         foreach (var order in Locked(orders, l => l.Where(o => (string)o["contractId"] == contractId && (int)o["status"] == Open).ToList()))
             if (FillPrice(order, bid, ask) is { } price)
                 Fill(order, price);
-        if (!QuoteSubscribers.TryGetValue(contractId, out var connections) || connections.IsEmpty)
-            return 0;
         var contract = contracts.First(c => c.Id == contractId);
         var data = new JObject
         {
@@ -134,6 +137,9 @@ public sealed class ProjectXTestServer : IDisposable
             ["change"] = 0, ["changePercent"] = 0, ["open"] = last, ["high"] = last, ["low"] = last, ["volume"] = 0,
             ["lastUpdated"] = DateTimeOffset.UtcNow, ["timestamp"] = DateTimeOffset.UtcNow
         };
+        lastQuoteData[contractId] = data;
+        if (!QuoteSubscribers.TryGetValue(contractId, out var connections) || connections.IsEmpty)
+            return 0;
         var hub = app.Services.GetRequiredService<IHubContext<MarketHub>>();
         hub.Clients.Clients(connections.Keys.ToList()).SendAsync("GatewayQuote", contractId, data).GetAwaiter().GetResult();
         return connections.Count;
@@ -384,7 +390,12 @@ public sealed class MarketHub(ProjectXTestServer server) : Hub
         return Task.CompletedTask;
     }
 
-    public void SubscribeContractQuotes(string contractId) => server.QuoteSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
+    public async Task SubscribeContractQuotes(string contractId)
+    {
+        server.QuoteSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
+        if (server.LastQuote(contractId) is { } data)
+            await Clients.Caller.SendAsync("GatewayQuote", contractId, data);
+    }
     public void UnsubscribeContractQuotes(string contractId) { if (server.QuoteSubscribers.TryGetValue(contractId, out var c)) c.TryRemove(Context.ConnectionId, out _); }
     public void SubscribeContractTrades(string contractId) => server.TradeSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
     public void UnsubscribeContractTrades(string contractId) { if (server.TradeSubscribers.TryGetValue(contractId, out var c)) c.TryRemove(Context.ConnectionId, out _); }

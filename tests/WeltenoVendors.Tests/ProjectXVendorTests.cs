@@ -117,13 +117,33 @@ public sealed class ProjectXVendorTests
             ProjectXFixture.WaitFor(() =>
             {
                 fixture.Server.PublishQuote("CON.F.US.EP.H25", 5001.25m, 5001.5m, 5001.25m);
-                lock (quotes) return quotes.Count > 0;
+                lock (quotes) return quotes.Any(q => (q.Bid, q.Ask) == (5001.25, 5001.5));
             }, "a quote");
-            Assert.Equal((5001.25, 5001.5), (quotes[0].Bid, quotes[0].Ask));
         }
         finally
         {
             es.NewQuote -= onQuote;
+        }
+    }
+
+    [Fact]
+    public void NewQuoteSubscriberGetsTheCurrentQuote()
+    {
+        const string es = "CON.F.US.EP.H25";
+        ProjectXFixture.WaitFor(() => !fixture.Server.IsQuoteSubscribed(es), "no quote subscription");
+        fixture.Server.PublishQuote(es, 5003m, 5003.25m, 5003m);
+        var symbol = fixture.Symbol(es);
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote ??= q;
+        symbol.NewQuote += onQuote;
+        try
+        {
+            ProjectXFixture.WaitFor(() => quote != null, "the current quote");
+            Assert.Equal((5003d, 5003.25), (quote.Bid, quote.Ask));
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
         }
     }
 
