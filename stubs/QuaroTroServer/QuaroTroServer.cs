@@ -10,9 +10,10 @@
 // Private routes: GET {ProfileEndpoint} (the one profile with its open orders and positions), POST/PUT/DELETE {OrdersEndpoint}
 // (place, amend, cancel; answers [order]), GET {OrdersEndpoint} and {FillsEndpoint} (the orders and fills
 // timed in range, paged), GET {BalanceOperationsEndpoint} (the operations of the type in range), DELETE {CancelAllEndpoint}; other signed GETs answer
-// "ok". The profile carries its leverage per market (SetLeverage). A limit or stop order rests until Fill; a market order fills at once against the market's last published order book
-// (from the best level on, the levels reduced), at its last price only where that side of the book is empty (mended: it
-// filled at the last price although a book was published). Each change
+// "ok". The profile carries its leverage per market (SetLeverage). A market order fills at once against the market's last
+// published order book (from the best level on, the levels reduced), at its last price only where that side of the book is
+// empty (mended: it filled at the last price although a book was published); so does a limit order whose price reaches
+// levels enough for its size (mended: it rested); other limit and stop orders rest until Fill. Each change
 // is pushed, as {"data":{profile fields, orders, positions, fills}}, on "{AccountChannel}{ChannelSeparator}<profile id>"
 // (subscribable by a session authorised with the private token). One position per market (netted); closing part of it
 // adds the gain to the balance.
@@ -239,7 +240,8 @@ public class QuavaBexTestServer : LocalServer
             return Refuse("size below the minimum order");
         var type = p.GetValueOrDefault("{OrderTypeParameter}");
         var marketId = (string)market["id"];
-        var bookPrice = type == "market" ? TakeBook(marketId, p.GetValueOrDefault("{SideParameter}") == "long", size) : null;
+        var buy = p.GetValueOrDefault("{SideParameter}") == "long";
+        var bookPrice = type == "market" ? TakeBook(marketId, buy, size) : type == "limit" ? TakeBook(marketId, buy, size, Number(p, PRICE)) : null;
         if (type == "market" && bookPrice == null && !lastPrices.ContainsKey(marketId))
             return Refuse("no price to fill at");
         var order = new JsonObject
@@ -251,7 +253,7 @@ public class QuavaBexTestServer : LocalServer
         };
         var answer = (JsonObject)order.DeepClone();
         history.Add(order);
-        if (type == "market")
+        if (type == "market" || bookPrice != null)
             FillOrder(order, bookPrice ?? lastPrices[marketId]);
         else
         {
@@ -261,14 +263,19 @@ public class QuavaBexTestServer : LocalServer
         return Result(new JsonArray(answer));
     }
 
-    /// <summary>The average price a market order of the size takes from the market's last published book (buying the asks,
-    /// selling the bids, from the best level on, each level reduced by what it gives); null where that side is empty.</summary>
-    private double? TakeBook(string market, bool buy, double size)
+    /// <summary>The average price an order of the size takes from the market's last published book (buying the asks,
+    /// selling the bids, from the best level on, each level reduced by what it gives); null where that side is empty, or,
+    /// with a limit price, where the levels within it can't fill the whole size.</summary>
+    private double? TakeBook(string market, bool buy, double size, double? limit = null)
     {
         if (lastPublications.GetValueOrDefault("{넁}:" + market)?["data"]?[buy ? "asks" : "bids"] is not JsonArray levels)
             return null;
+        var taking = levels.OfType<JsonArray>().Where(l => (double)l[1]! > 0 && (limit == null || (buy ? (double)l[0]! <= limit : (double)l[0]! >= limit)))
+            .OrderBy(l => buy ? (double)l[0]! : -(double)l[0]!).ToList();
+        if (limit != null && taking.Sum(l => (double)l[1]!) < size)
+            return null;
         double left = size, cost = 0;
-        foreach (var level in levels.OfType<JsonArray>().Where(l => (double)l[1]! > 0).OrderBy(l => buy ? (double)l[0]! : -(double)l[0]!).ToList())
+        foreach (var level in taking)
         {
             var taken = Math.Min(left, (double)level[1]!);
             cost += taken * (double)level[0]!;

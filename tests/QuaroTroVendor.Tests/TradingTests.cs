@@ -105,25 +105,50 @@ public sealed class QuaroTroTradingTests(QuaroTroTradingFixture fixture)
     }
 
     // close position's market order takes the published book's bids from the best level on (0.2 at 105, 0.3 at 104), not the
-    // last price; an empty book then leaves the other tests the last price
+    // last price (110); opened at that average, it leaves the balance as it was; an empty book then leaves the other tests the last price
     [Fact]
     public void ClosePosition_TakesThePublishedBook()
     {
-        var placed = fixture.PlaceLimit(Side.Buy, 100, 0.5);
+        var placed = fixture.PlaceLimit(Side.Buy, 104.4, 0.5);
         WaitForOrder(placed.OrderId);
-        Assert.True(fixture.Server.Fill(placed.OrderId, 100));
+        Assert.True(fixture.Server.Fill(placed.OrderId, 104.4));
         QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) != null, "the position");
+        fixture.Server.SetLastPrice("BTC-USD", 110);
         fixture.Server.Publish("{넁}:BTC-USD", System.Text.Json.Nodes.JsonNode.Parse("{\"data\":{\"timestamp\":1,\"sequence\":1,\"bids\":[[105,0.2],[104,1]],\"asks\":[[106,1]]}}"));
         try
         {
             var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id), CloseQuantity = 0.5 });
             Assert.Equal(TradingOperationResultStatus.Success, closed.Status);
             QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) == null, "the position to close");
-            Assert.Equal(104.4, fixture.Connection.BusinessObjects.Trades.Last(t => t.Side == Side.Sell).Price, 9);
+            QuaroTroTradingFixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Any(t => t.Side == Side.Sell && Math.Abs(t.Price - 104.4) < 1e-9), "the closing fill at 104.4");
         }
         finally
         {
             fixture.Server.Publish("{넁}:BTC-USD", System.Text.Json.Nodes.JsonNode.Parse("{\"data\":{\"timestamp\":2,\"sequence\":2,\"bids\":[],\"asks\":[]}}"));
+        }
+    }
+
+    // a limit buy above the published book's best ask fills at once against it, at the ask (it rested); closed at that price
+    [Fact]
+    public void LimitOrder_CrossingThePublishedBook_FillsAtOnce()
+    {
+        fixture.Server.Publish("{넁}:BTC-USD", System.Text.Json.Nodes.JsonNode.Parse("{\"data\":{\"timestamp\":1,\"sequence\":1,\"bids\":[[99,1]],\"asks\":[[101,1]]}}"));
+        var placed = fixture.PlaceLimit(Side.Buy, 105, 0.5);
+        try
+        {
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            QuaroTroTradingFixture.WaitFor(() => fixture.Connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), "the fill");
+            Assert.Equal(101, fixture.Connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId).Price);
+            fixture.Server.Publish("{넁}:BTC-USD", System.Text.Json.Nodes.JsonNode.Parse("{\"data\":{\"timestamp\":2,\"sequence\":2,\"bids\":[[101,1]],\"asks\":[]}}"));
+        }
+        finally
+        {
+            if (Core.Instance.GetOrderById(placed.OrderId, fixture.Connection.Id) is { } resting)
+                Core.Instance.CancelOrder(new CancelOrderRequestParameters { Order = resting });
+            if (Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) is { } position)
+                Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
+            fixture.Server.Publish("{넁}:BTC-USD", System.Text.Json.Nodes.JsonNode.Parse("{\"data\":{\"timestamp\":3,\"sequence\":3,\"bids\":[],\"asks\":[]}}"));
+            QuaroTroTradingFixture.WaitFor(() => Core.Instance.GetPositionById("p-BTC-USD", fixture.Connection.Id) == null, "no position");
         }
     }
 
