@@ -4,7 +4,8 @@
 // prices it was given, announced on the event queue and read at /history/…) and trading (place, cancel, amend stops,
 // close out). A market order fills at once at the current price, and so does a limit order its price crosses (mended: it
 // rested); any other limit or stop order works until cancelled. Each
-// fill is charged its instrument's commission on the balance (LmaxBroker.Exports.cs: the web site's exports).
+// fill is charged its instrument's commission on the balance (LmaxBroker.Exports.cs: the web site's exports), and the
+// account's state goes to its subscribers after each fill (mended: they got it only when they asked).
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.IO.Compression;
@@ -423,6 +424,8 @@ public sealed partial class LmaxBroker : IDisposable
             AccountId = account.AccountId, InstrumentId = order.InstrumentId, OpenQuantity = positions[order.InstrumentId],
             OpenCost = openCosts[order.InstrumentId], CumulativeCost = openCosts[order.InstrumentId],
         }));
+        foreach (var subscriber in sessions.Values.Where(s => s.Account))
+            subscriber.Events.Add(Event("accountState", AccountStateEvent()));
     }
 
     private decimal PositionOfUnlocked(long instrumentId) => positions.TryGetValue(instrumentId, out var q) ? q : 0m;

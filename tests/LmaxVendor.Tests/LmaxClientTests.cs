@@ -128,6 +128,20 @@ public sealed class LmaxClientTests
     }
 
     [Fact]
+    public void AccountSubscription_GetsTheBalanceAFillCharged()
+    {
+        const long pair = 4101;
+        fixture.Broker.SetPrice(pair, 1.5000m, 1.5002m, Ms(DateTime.UtcNow));
+        fixture.Client.CheckAccountStateRequest();
+        decimal before = fixture.Broker.Balance;
+
+        Assert.True(fixture.Client.PlaceOrder(new MarketOrderSpecification("5001", pair, 1m, TimeInForce.ImmediateOrCancel, null, null), out string orderId), orderId);
+        fixture.WaitForMessage<Execution>(e => e.Order.InstructionId == "5001");
+        Assert.True(fixture.Broker.Balance < before);
+        fixture.WaitForMessage<Com.Lmax.Api.Account.AccountStateEvent>(e => e.Balance == fixture.Broker.Balance);
+    }
+
+    [Fact]
     public void LimitOrder_TakesNewStops_AndWorksUntilCancelled()
     {
         Assert.True(fixture.Client.PlaceOrder(new LimitOrderSpecification("2001", LmaxFixture.GbpUsd, 1.1m, 1m, TimeInForce.GoodTilCancelled, 0.002m, null), out string orderId), orderId);
