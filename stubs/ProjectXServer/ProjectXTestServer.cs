@@ -10,7 +10,9 @@
 //        /api/Order/place {accountId, contractId, type, side (0 buy, 1 sell), size, limitPrice, stopPrice} -> {orderId}
 //        (a market order fills at once at the last published ask/bid and is refused with no quote; a limit or stop order
 //        rests and fills when a published quote reaches it), /api/Order/modify {accountId, orderId, size, limitPrice,
-//        stopPrice}, /api/Order/cancel {accountId, orderId} (an order that is no longer open is refused).
+//        stopPrice}, /api/Order/cancel {accountId, orderId} (an order that is no longer open is refused),
+//        /api/Position/partialCloseContract {accountId, contractId, size} (a market order of the size against the
+//        position; mended: the close was refused as an unknown endpoint).
 //   Body field names are read regardless of case. Every request but the login needs "Authorization: Bearer {token}" (errorCode 401 otherwise).
 //   Each fill is booked into the account's position of the contract (mended: fills left the positions as they were).
 //   SignalR hubs (JSON via Newtonsoft): /hubs/market (Subscribe/UnsubscribeContractQuotes|Trades|MarketDepth(id); a quote
@@ -206,6 +208,16 @@ public sealed class ProjectXTestServer : IDisposable
         return Ok(new JObject { ["orderId"] = order["id"] });
     }
 
+    /// <summary>Closes the size of the account's position in the contract by a market order against it.</summary>
+    private JObject ClosePosition(JObject request)
+    {
+        var position = Locked(positions, l => l.FirstOrDefault(p => (int)p["accountId"] == (int?)Field(request, "accountId") && (string)p["contractId"] == (string)Field(request, "contractId")));
+        if (position == null)
+            return Error(1, "Position not found");
+        var reply = PlaceOrder(new JObject { ["accountId"] = position["accountId"], ["contractId"] = position["contractId"], ["type"] = Market, ["side"] = (int)position["type"] == 1 ? 1 : 0, ["size"] = Field(request, "size") });
+        return (bool)reply["success"] ? Ok(new JObject()) : reply;
+    }
+
     private JObject ChangeOrder(JObject request, bool cancel)
     {
         var order = Locked(orders, l => l.FirstOrDefault(o => (long)o["id"] == (long?)Field(request, "orderId") && (int)o["accountId"] == (int?)Field(request, "accountId")));
@@ -339,6 +351,7 @@ public sealed class ProjectXTestServer : IDisposable
                 "order/place" => PlaceOrder(request),
                 "order/modify" => ChangeOrder(request, cancel: false),
                 "order/cancel" => ChangeOrder(request, cancel: true),
+                "position/partialclosecontract" => ClosePosition(request),
                 _ => Error(404, "Unknown endpoint " + path)
             };
         context.Response.ContentType = "application/json";

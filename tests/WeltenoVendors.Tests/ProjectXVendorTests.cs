@@ -222,14 +222,12 @@ public sealed class ProjectXVendorTests
             Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddHours(1) }, (t, _) => history = t, fixture.Connection.Id);
             Assert.Contains(history, t => t.Id == trade.Id && t.Price == 5001.25);
 
-            // the fill opens the account's position, and a sell of its size flattens it
+            // the fill opens the account's position, and closing it flattens it
             ProjectXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == mes), "the position from the user hub");
             var position = fixture.Connection.BusinessObjects.Positions.Single(p => p.Symbol.Id == mes);
             Assert.Equal((Side.Buy, 2d, 5001.25), (position.Side, position.Quantity, position.OpenPrice));
-            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
-            {
-                Symbol = symbol, Account = position.Account, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 2, TimeInForce = TimeInForce.Day
-            }).Status);
+            var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = 2 });
+            Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
             ProjectXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.All(p => p.Symbol.Id != mes), "the position to close");
         }
         finally
