@@ -10,13 +10,17 @@
 //        /api/Order/place {accountId, contractId, type, side (0 buy, 1 sell), size, limitPrice, stopPrice} -> {orderId}
 //        (a market order fills at once at the last published ask/bid and is refused with no quote; a limit or stop order
 //        rests and fills when a published quote reaches it), /api/Order/modify {accountId, orderId, size, limitPrice,
-//        stopPrice}, /api/Order/cancel {accountId, orderId} (an order that is no longer open is refused).
+//        stopPrice}, /api/Order/cancel {accountId, orderId} (an order that is no longer open is refused),
+//        /api/Position/partialCloseContract {accountId, contractId, size} (a market order of the size against the
+//        position; mended: the close was refused as an unknown endpoint).
 //   Body field names are read regardless of case. Every request but the login needs "Authorization: Bearer {token}" (errorCode 401 otherwise).
-//   SignalR hubs (JSON via Newtonsoft): /hubs/market (Subscribe/UnsubscribeContractQuotes|Trades|MarketDepth(id);
+//   Each fill is booked into the account's position of the contract (mended: fills left the positions as they were).
+//   SignalR hubs (JSON via Newtonsoft): /hubs/market (Subscribe/UnsubscribeContractQuotes|Trades|MarketDepth(id); a quote
+//   subscriber gets the contract's last published quote at once (mended: nothing until the next PublishQuote);
 //   PublishQuote sends GatewayQuote(contractId, data), PublishTrade GatewayTrade(contractId, [trade]) and PublishDepth
 //   GatewayDepth(contractId, [entries]) to the subscribed connections; each fill also prints a trade) and /hubs/user
 //   (SubscribeAccounts, Subscribe/Unsubscribe Orders|Positions|Trades(accountId); an order's changes go out as
-//   GatewayUserOrder and its fills as GatewayUserTrade {action, data}); both need ?access_token={token}.
+//   GatewayUserOrder, its fills as GatewayUserTrade and the position they change as GatewayUserPosition {action, data}); both need ?access_token={token}.
 using System.Collections.Concurrent;
 using System.Net;
 using Microsoft.AspNetCore.Builder;
@@ -46,6 +50,7 @@ public sealed class ProjectXTestServer : IDisposable
     private readonly List<JObject> orders = new();
     private readonly List<JObject> trades = new();
     private readonly ConcurrentDictionary<string, (decimal Bid, decimal Ask)> lastQuotes = new();
+    private readonly ConcurrentDictionary<string, JObject> lastQuoteData = new();
     private long nextOrderId = 1000, nextTradeId = 5000;
     internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> QuoteSubscribers = new();
     internal readonly ConcurrentDictionary<string, ConcurrentDictionary<string, byte>> TradeSubscribers = new();
@@ -103,6 +108,9 @@ public sealed class ProjectXTestServer : IDisposable
             });
     }
 
+    /// <summary>The contract's last published quote, which a new quote subscriber gets at once.</summary>
+    internal JObject LastQuote(string contractId) => lastQuoteData.GetValueOrDefault(contractId);
+
     public bool IsQuoteSubscribed(string contractId) => QuoteSubscribers.TryGetValue(contractId, out var c) && !c.IsEmpty;
 
     public bool IsTradeSubscribed(string contractId) => TradeSubscribers.TryGetValue(contractId, out var c) && !c.IsEmpty;
@@ -124,8 +132,6 @@ public sealed class ProjectXTestServer : IDisposable
         foreach (var order in Locked(orders, l => l.Where(o => (string)o["contractId"] == contractId && (int)o["status"] == Open).ToList()))
             if (FillPrice(order, bid, ask) is { } price)
                 Fill(order, price);
-        if (!QuoteSubscribers.TryGetValue(contractId, out var connections) || connections.IsEmpty)
-            return 0;
         var contract = contracts.First(c => c.Id == contractId);
         var data = new JObject
         {
@@ -133,6 +139,9 @@ public sealed class ProjectXTestServer : IDisposable
             ["change"] = 0, ["changePercent"] = 0, ["open"] = last, ["high"] = last, ["low"] = last, ["volume"] = 0,
             ["lastUpdated"] = DateTimeOffset.UtcNow, ["timestamp"] = DateTimeOffset.UtcNow
         };
+        lastQuoteData[contractId] = data;
+        if (!QuoteSubscribers.TryGetValue(contractId, out var connections) || connections.IsEmpty)
+            return 0;
         var hub = app.Services.GetRequiredService<IHubContext<MarketHub>>();
         hub.Clients.Clients(connections.Keys.ToList()).SendAsync("GatewayQuote", contractId, data).GetAwaiter().GetResult();
         return connections.Count;
@@ -199,6 +208,16 @@ public sealed class ProjectXTestServer : IDisposable
         return Ok(new JObject { ["orderId"] = order["id"] });
     }
 
+    /// <summary>Closes the size of the account's position in the contract by a market order against it.</summary>
+    private JObject ClosePosition(JObject request)
+    {
+        var position = Locked(positions, l => l.FirstOrDefault(p => (int)p["accountId"] == (int?)Field(request, "accountId") && (string)p["contractId"] == (string)Field(request, "contractId")));
+        if (position == null)
+            return Error(1, "Position not found");
+        var reply = PlaceOrder(new JObject { ["accountId"] = position["accountId"], ["contractId"] = position["contractId"], ["type"] = Market, ["side"] = (int)position["type"] == 1 ? 1 : 0, ["size"] = Field(request, "size") });
+        return (bool)reply["success"] ? Ok(new JObject()) : reply;
+    }
+
     private JObject ChangeOrder(JObject request, bool cancel)
     {
         var order = Locked(orders, l => l.FirstOrDefault(o => (long)o["id"] == (long?)Field(request, "orderId") && (int)o["accountId"] == (int?)Field(request, "accountId")));
@@ -257,7 +276,35 @@ public sealed class ProjectXTestServer : IDisposable
             trades.Add(trade);
         SendUser("trades:" + order["accountId"], "GatewayUserTrade", 0, trade);
         SendUser("orders:" + order["accountId"], "GatewayUserOrder", 1, order);
+        BookPosition(order, price);
         PublishTrade((string)order["contractId"], price, (decimal)order["size"], (int)order["side"]);
+    }
+
+    /// <summary>Books a fill into the account's position of the contract (netted; removed when flat) and sends it to the account's position subscribers.</summary>
+    private void BookPosition(JObject order, decimal price)
+    {
+        var fill = (double)order["size"] * ((int)order["side"] == 0 ? 1 : -1);
+        JObject position;
+        int action;
+        lock (positions)
+        {
+            position = positions.FirstOrDefault(p => (int)p["accountId"] == (int)order["accountId"] && (string)p["contractId"] == (string)order["contractId"]);
+            action = position == null ? 0 : 1;
+            position ??= new JObject { ["id"] = order["id"], ["accountId"] = order["accountId"], ["contractId"] = order["contractId"], ["creationTimestamp"] = DateTimeOffset.UtcNow, ["type"] = 1, ["size"] = 0d, ["averagePrice"] = 0d };
+            var held = (double)position["size"] * ((int)position["type"] == 1 ? 1 : -1);
+            var after = held + fill;
+            if (held == 0 || Math.Sign(held) == Math.Sign(fill))
+                position["averagePrice"] = (Math.Abs(held) * (double)position["averagePrice"] + Math.Abs(fill) * (double)price) / Math.Abs(after);
+            else if (Math.Sign(after) == Math.Sign(fill))
+                position["averagePrice"] = (double)price;
+            position["size"] = Math.Abs(after);
+            position["type"] = after < 0 ? 2 : 1;
+            if (after == 0)
+                (action, _) = (2, positions.Remove(position));
+            else if (action == 0)
+                positions.Add(position);
+        }
+        SendUser("positions:" + order["accountId"], "GatewayUserPosition", action, position);
     }
 
     /// <summary>The kept orders or trades of the request's account created in its [startTimestamp, endTimestamp] range.</summary>
@@ -304,6 +351,7 @@ public sealed class ProjectXTestServer : IDisposable
                 "order/place" => PlaceOrder(request),
                 "order/modify" => ChangeOrder(request, cancel: false),
                 "order/cancel" => ChangeOrder(request, cancel: true),
+                "position/partialclosecontract" => ClosePosition(request),
                 _ => Error(404, "Unknown endpoint " + path)
             };
         context.Response.ContentType = "application/json";
@@ -355,7 +403,12 @@ public sealed class MarketHub(ProjectXTestServer server) : Hub
         return Task.CompletedTask;
     }
 
-    public void SubscribeContractQuotes(string contractId) => server.QuoteSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
+    public async Task SubscribeContractQuotes(string contractId)
+    {
+        server.QuoteSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
+        if (server.LastQuote(contractId) is { } data)
+            await Clients.Caller.SendAsync("GatewayQuote", contractId, data);
+    }
     public void UnsubscribeContractQuotes(string contractId) { if (server.QuoteSubscribers.TryGetValue(contractId, out var c)) c.TryRemove(Context.ConnectionId, out _); }
     public void SubscribeContractTrades(string contractId) => server.TradeSubscribers.GetOrAdd(contractId, _ => new()).TryAdd(Context.ConnectionId, 0);
     public void UnsubscribeContractTrades(string contractId) { if (server.TradeSubscribers.TryGetValue(contractId, out var c)) c.TryRemove(Context.ConnectionId, out _); }

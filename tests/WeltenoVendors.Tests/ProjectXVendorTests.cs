@@ -117,13 +117,33 @@ public sealed class ProjectXVendorTests
             ProjectXFixture.WaitFor(() =>
             {
                 fixture.Server.PublishQuote("CON.F.US.EP.H25", 5001.25m, 5001.5m, 5001.25m);
-                lock (quotes) return quotes.Count > 0;
+                lock (quotes) return quotes.Any(q => (q.Bid, q.Ask) == (5001.25, 5001.5));
             }, "a quote");
-            Assert.Equal((5001.25, 5001.5), (quotes[0].Bid, quotes[0].Ask));
         }
         finally
         {
             es.NewQuote -= onQuote;
+        }
+    }
+
+    [Fact]
+    public void NewQuoteSubscriberGetsTheCurrentQuote()
+    {
+        const string es = "CON.F.US.EP.H25";
+        ProjectXFixture.WaitFor(() => !fixture.Server.IsQuoteSubscribed(es), "no quote subscription");
+        fixture.Server.PublishQuote(es, 5003m, 5003.25m, 5003m);
+        var symbol = fixture.Symbol(es);
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote ??= q;
+        symbol.NewQuote += onQuote;
+        try
+        {
+            ProjectXFixture.WaitFor(() => quote != null, "the current quote");
+            Assert.Equal((5003d, 5003.25), (quote.Bid, quote.Ask));
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
         }
     }
 
@@ -201,6 +221,14 @@ public sealed class ProjectXVendorTests
             IList<Trade> history = null;
             Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddHours(1) }, (t, _) => history = t, fixture.Connection.Id);
             Assert.Contains(history, t => t.Id == trade.Id && t.Price == 5001.25);
+
+            // the fill opens the account's position, and closing it flattens it
+            ProjectXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == mes), "the position from the user hub");
+            var position = fixture.Connection.BusinessObjects.Positions.Single(p => p.Symbol.Id == mes);
+            Assert.Equal((Side.Buy, 2d, 5001.25), (position.Side, position.Quantity, position.OpenPrice));
+            var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = 2 });
+            Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+            ProjectXFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.All(p => p.Symbol.Id != mes), "the position to close");
         }
         finally
         {
