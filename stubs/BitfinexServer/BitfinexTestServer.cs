@@ -5,7 +5,8 @@
 // newest first, filtered by start/end (ms) and cut at the limit (and at PageLimit). Errors come as
 // ["error", code, text]; FailNext makes a path answer one. WebSocket /ws/2: info on connect, subscribe/unsubscribe
 // to ticker, book and trades channels (answered with subscribed/unsubscribed and a channel id, or an error), then the
-// channel's snapshot; Publish* sends updates to the subscribed streams.
+// channel's snapshot; Publish* sends updates to the subscribed streams (mended: a published book level now also changes the
+// held book, so a later subscriber's snapshot is current; it stayed as set).
 using System.Globalization;
 using System.Text.Json.Nodes;
 using ExchangeServers;
@@ -125,8 +126,20 @@ public sealed class BitfinexTestServer : LocalServer
         return Publish("ticker", symbol, chanId => new JsonArray(chanId, Numbers(values)));
     }
 
+    /// <summary>A level update (count 0: the level removed), applied to the held book and sent to its subscribers.</summary>
     public int PublishBookLevel(string symbol, double price, int count, double amount)
-        => Publish("book", symbol, chanId => new JsonArray(chanId, new JsonArray(price, count, amount)));
+    {
+        lock (sync)
+        {
+            if (!books.TryGetValue(symbol, out var book))
+                books[symbol] = book = new();
+            book.RemoveAll(l => l.Price == price && l.Amount > 0 == amount > 0);
+            if (count > 0)
+                book.Add((price, count, amount));
+        }
+
+        return Publish("book", symbol, chanId => new JsonArray(chanId, new JsonArray(price, count, amount)));
+    }
 
     protected override HttpResponseData OnHttp(HttpRequestData request)
     {

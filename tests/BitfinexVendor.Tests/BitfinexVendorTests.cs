@@ -79,6 +79,30 @@ public sealed class BitfinexVendorTests
         }
     }
 
+    // The exchange's book moves with its published levels: a later subscriber's snapshot is the book as they left it
+    // (a level of count 0 removed, a new one added).
+    [Fact]
+    public void ANewBookSubscriberGetsTheBookAsThePublishedLevelsLeftIt()
+    {
+        var server = fixture.Server;
+        server.SetBook("tETHUSD", (3000, 1, 1), (3001, 1, -1));
+        server.PublishBookLevel("tETHUSD", 3001, 0, -1);
+        server.PublishBookLevel("tETHUSD", 3002, 2, -4);
+        var eth = fixture.Connection.BusinessObjects.GetSymbol("tETHUSD");
+        DOMQuote dom = null;
+        Level2Handler onLevel2 = (_, _, book) => dom ??= book;
+        eth.NewLevel2 += onLevel2;
+        try
+        {
+            BitfinexFixture.WaitFor(() => dom != null, "the book");
+            Assert.Equal((3000d, 3002d, 4d), (dom.Bids.Single().Price, dom.Asks.Single().Price, dom.Asks.Single().Size));
+        }
+        finally
+        {
+            eth.NewLevel2 -= onLevel2;
+        }
+    }
+
     [Fact]
     public void LoadsTicksAndBarsPageByPageInTimeOrder()
     {
