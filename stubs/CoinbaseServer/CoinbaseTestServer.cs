@@ -5,7 +5,8 @@
 // 300). Unknown products answer 404; ThrottleNextRequests makes the next requests answer 429. Feed (any path):
 // "subscribe"/"unsubscribe" with channels ticker and level2 (answered with a "subscriptions" message; a level2
 // subscription gets the product's book as a "snapshot"); tickers and l2updates the tests publish go to the subscribed
-// sessions. Prices and sizes are sent as strings, as the service does.
+// sessions. Prices and sizes are sent as strings, as the service does. Mended: a ticker subscription gets the product's
+// last published ticker first, as the service gives the current one (it got nothing until the next).
 using System.Globalization;
 using System.Text.Json.Nodes;
 using ExchangeServers;
@@ -21,6 +22,7 @@ public sealed class CoinbaseTestServer : LocalServer
     private readonly List<JsonObject> currencies = new();
     private readonly List<(string Product, long Id, DateTime Time, double Price, double Size, string Side)> trades = new();
     private readonly Dictionary<string, (SortedDictionary<double, double> Bids, SortedDictionary<double, double> Asks)> books = new();
+    private readonly Dictionary<string, string> tickers = new();
     private long nextTradeId = 1;
     private int throttled;
     private long sequence;
@@ -106,6 +108,8 @@ public sealed class CoinbaseTestServer : LocalServer
             ["trade_id"] = tradeId,
             ["last_size"] = Num(lastSize)
         }.ToJsonString();
+        lock (locker)
+            tickers[product] = text;
         var targets = SubscribersOf("ticker", product);
         foreach (var session in targets)
             session.Send(text);
@@ -253,6 +257,9 @@ public sealed class CoinbaseTestServer : LocalServer
                 }
                 if (type == "subscribe" && name == "level2")
                     snapshots.Add(Snapshot((string)product));
+                lock (locker)
+                    if (type == "subscribe" && name == "ticker" && tickers.TryGetValue((string)product, out var ticker))
+                        snapshots.Add(ticker);
             }
         }
 

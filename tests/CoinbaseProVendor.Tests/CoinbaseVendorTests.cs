@@ -101,6 +101,36 @@ public sealed class CoinbaseVendorTests
         Wait(() => fixture.Server.SubscribersOf("ticker", product).Length == 0, "the ticker unsubscription");
     }
 
+    // The service gives a new ticker subscriber the product's current ticker (which the vendor takes as the day bar's
+    // seed), so the next ticker is already a quote.
+    [Fact]
+    public async Task ANewTickerSubscriberGetsTheCurrentTickerFirst()
+    {
+        const string product = "ETH-USD";
+        var time = DateTime.UtcNow;
+        fixture.Server.PublishTicker(product, time, 900, 2001, 0.1, "buy", 2000, 2000.5, 1990, 2010, 1980, 50);
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol(product);
+        var dayBar = new TaskCompletionSource<DayBar>(TaskCreationOptions.RunContinuationsAsynchronously);
+        var quote = new TaskCompletionSource<Quote>(TaskCreationOptions.RunContinuationsAsynchronously);
+        DayBarHandler onDayBar = (_, d) => dayBar.TrySetResult(d);
+        QuoteHandler onQuote = (_, q) => quote.TrySetResult(q);
+        symbol.NewDayBar += onDayBar;
+        symbol.NewQuote += onQuote;
+        try
+        {
+            Assert.Equal(2001, (await dayBar.Task.WaitAsync(TimeSpan.FromSeconds(60))).Last);
+
+            fixture.Server.PublishTicker(product, time.AddSeconds(1), 901, 2002, 0.2, "sell", 2001, 2001.5, 1990, 2010, 1980, 50.2);
+            var q = await quote.Task.WaitAsync(TimeSpan.FromSeconds(60));
+            Assert.Equal((2001.0, 2001.5), (q.Bid, q.Ask));
+        }
+        finally
+        {
+            symbol.NewDayBar -= onDayBar;
+            symbol.NewQuote -= onQuote;
+        }
+    }
+
     [Fact]
     public void Level2SnapshotThenChanges()
     {
