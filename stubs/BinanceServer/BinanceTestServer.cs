@@ -106,7 +106,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
         Rest("POST", "/sapi/v1/futures/transfer", 1, ctx => Signed(ctx, (a, p) => new JsonObject { ["tranId"] = Trading.Transfer(a, p) }));
 
         // ---- portfolio margin, COIN-M (signed) ----
-        Rest("POST", "/papi/v1/cm/order", 1, ctx => Signed(ctx, (a, p) => CmOrder(Trading.NewOrder(a, "cm", p, Now, false))));
+        Rest("POST", "/papi/v1/cm/order", 1, ctx => Signed(ctx, (a, p) => CmOrder(NewCmOrder(a, p, "cm"))));
         Rest("POST", "/papi/v1/cm/conditional/order", 1, ctx => Signed(ctx, (a, p) => CmOrder(Trading.NewOrder(a, "cm", p, Now, true))));
         Rest("GET", "/papi/v1/cm/openOrders", 1, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "cm", false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)CmOrder(o)).ToArray())));
         Rest("GET", "/papi/v1/cm/conditional/openOrders", 1, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, "cm", true, TradingState.Get(p, "symbol")).Select(o => (JsonNode)CmOrder(o)).ToArray())));

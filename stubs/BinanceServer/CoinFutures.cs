@@ -19,6 +19,9 @@ public sealed partial class BinanceTestServer
     /// </summary>
     public string CoinContractStatus { get; set; } = "TRADING";
 
+    /// <summary>The events route ("fs") of a portfolio-margin COIN-M account update; a test can make it the vendor's marker.</summary>
+    public string PortfolioEventsRoute { get; set; } = "CM";
+
     private IEnumerable<SymbolInfo> CoinFuturesSymbols => Market.Symbols.Values.Where(s => s.QuoteAsset == "USD");
 
     private SymbolInfo CoinFuturesSymbol(string symbol)
@@ -86,7 +89,7 @@ public sealed partial class BinanceTestServer
     };
 
     /// <summary>A new plain order; its initial margin (in coin) must fit in the coin wallet's available balance.</summary>
-    private ServerOrder NewCmOrder(Account account, Dictionary<string, string> p)
+    private ServerOrder NewCmOrder(Account account, Dictionary<string, string> p, string market = CmMarket)
     {
         var s = CoinFuturesSymbol(TradingState.Get(p, "symbol"));
         var quantity = TradingState.Dec(p, "quantity") ?? 0;
@@ -97,7 +100,7 @@ public sealed partial class BinanceTestServer
                 throw new ApiError(400, -2019, "Margin is insufficient.");
         }
 
-        var order = Trading.NewOrder(account, CmMarket, p, Now, false);
+        var order = Trading.NewOrder(account, market, p, Now, false);
         if (order.Status == "FILLED")
         {
             lock (Trading.Lock)
@@ -121,7 +124,7 @@ public sealed partial class BinanceTestServer
                 }
                 position.UpdateTime = order.UpdateTime;
             }
-            PushCoinAccountUpdate(account, s);
+            PushCoinAccountUpdate(account, s, market == CmMarket ? null : PortfolioEventsRoute);
         }
         return order;
     }
@@ -182,7 +185,7 @@ public sealed partial class BinanceTestServer
     }
 
     /// <summary>The user-data event of a changed COIN-M account: its coin wallet and the symbol's position.</summary>
-    private void PushCoinAccountUpdate(Account account, SymbolInfo s)
+    private void PushCoinAccountUpdate(Account account, SymbolInfo s, string route)
     {
         JsonNode update;
         lock (Trading.Lock)
@@ -191,7 +194,7 @@ public sealed partial class BinanceTestServer
             var wallet = CoinWallet(account, s).Free;
             update = new JsonObject
             {
-                ["e"] = "ACCOUNT_UPDATE", ["E"] = Now, ["T"] = position.UpdateTime,
+                ["e"] = "ACCOUNT_UPDATE", ["E"] = Now, ["T"] = position.UpdateTime, ["fs"] = route,
                 ["a"] = new JsonObject
                 {
                     ["m"] = "ORDER",

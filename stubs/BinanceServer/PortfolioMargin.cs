@@ -1,7 +1,8 @@
 // Stands in for the exchange's portfolio-margin REST API (/papi, signed) the COIN-M trading connection calls in that mode:
 // listen keys, the unified account (equity, margins, total available balance, in USD at the mark prices) and its
 // per-asset balances, the COIN-M positions, leverage brackets, position mode and the referral check. The account's
-// COIN-M wallet and positions are the /dapi ones (CoinFutures.cs); its orders are the /papi/v1/cm routes'. On 127.0.0.1.
+// COIN-M wallet and positions are the /dapi ones (CoinFutures.cs); its orders are the /papi/v1/cm routes' (mended: a plain
+// one that fills moves the position and pushes the account update, with its events route "fs"; it moved nothing). On 127.0.0.1.
 using System.Text.Json.Nodes;
 using static BinanceServer.MarketState;
 

@@ -25,27 +25,28 @@ public sealed class PortfolioMarginTests
     private Connection Trading()
     {
         lock (Gate)
+            return trading ??= Connect(ApiKey, SecretKey);
+    }
+
+    /// <summary>A portfolio-margin connection of its own account (1 BTC, 300 contracts long from 29000) with these keys.</summary>
+    private Connection Connect(string apiKey, string secretKey)
+    {
+        var account = fixture.Server.Trading.AddAccount(apiKey, secretKey, new Dictionary<string, decimal> { ["BTC"] = 1m });
+        var position = fixture.Server.Position(account, "BTCUSD_PERP");
+        (position.Amount, position.EntryPrice) = (300m, 29000m);
+
+        var tradingItem = new SelectItem("{냡}", "{냡}");
+        var settings = new List<SettingItem>
         {
-            if (trading != null)
-                return trading;
-
-            var account = fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["BTC"] = 1m });
-            var position = fixture.Server.Position(account, "BTCUSD_PERP");
-            (position.Amount, position.EntryPrice) = (300m, 29000m);
-
-            var tradingItem = new SelectItem("{냡}", "{냡}");
-            var settings = new List<SettingItem>
+            new SettingItemGroup("{냧}", new List<SettingItem>
             {
-                new SettingItemGroup("{냧}", new List<SettingItem>
-                {
-                    new SettingItemRadioLocalized(Vendor.CONNECTION, tradingItem, new List<SelectItem> { new("{냤}", "{냤}"), tradingItem }, 0),
-                    new SettingItemString("{넌냉}", ApiKey, 0),
-                    new SettingItemPassword("{넌넆}", new PasswordHolder(SecretKey, false, null), 0),
-                    new SettingItemString("{냪}", "{냸}", 0),
-                }, 0),
-            };
-            return trading = fixture.Connect(settings);
-        }
+                new SettingItemRadioLocalized(Vendor.CONNECTION, tradingItem, new List<SelectItem> { new("{냤}", "{냤}"), tradingItem }, 0),
+                new SettingItemString("{넌냉}", apiKey, 0),
+                new SettingItemPassword("{넌넆}", new PasswordHolder(secretKey, false, null), 0),
+                new SettingItemString("{냪}", "{냸}", 0),
+            }, 0),
+        };
+        return fixture.Connect(settings);
     }
 
     // The unified account's figures are the exchange's, in USD: its total available balance is the account item "{낭냔}".
@@ -83,5 +84,32 @@ public sealed class PortfolioMarginTests
         fixture.Server.Trading.TryGetAccount(ApiKey, out var account);
         var close = Assert.Single(fixture.Server.Trading.OpenOrders(account, "cm", true, "BTCUSD_PERP"));
         Assert.Equal(("SELL", 300m, 31000m, true), (close.Side, close.Quantity, close.StopPrice, close.ReduceOnly));
+    }
+
+    // A plain order on the /papi COIN-M route that crosses the book fills and moves the account's COIN-M position; the
+    // exchange's account update (its events route "fs" the vendor compares with a hidden string: the test gives its
+    // marker) brings the reduced position. On an account of its own.
+    [Fact]
+    public void A_fill_reduces_the_position_the_account_stream_brings()
+    {
+        fixture.Server.PortfolioEventsRoute = "{냎넀}";
+        var connection = Connect("pm-filler", "pm-filler-secret");
+        try
+        {
+            SpotFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSD_PERP"), "the position");
+
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("BTCUSD_PERP"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Sell,
+                OrderTypeId = OrderType.Limit, Price = 29000, Quantity = 100, TimeInForce = TimeInForce.GTC,
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+
+            SpotFixture.WaitFor(() => Core.Instance.Positions.Any(p => p.ConnectionId == connection.Id && p.Symbol.Id == "BTCUSD_PERP" && p.Quantity == 200), "the reduced position");
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
     }
 }
