@@ -3,7 +3,8 @@
 // port only. Signed calls are checked like the exchange checks them: API key header, HMAC-SHA256 of the
 // query before "&signature=", timestamp inside recvWindow. Each reply carries the used request weight of
 // the current minute (x-mbx-used-weight-1m). A spot order placed or cancelled over REST is pushed to the account's spot
-// user-data subscriptions as the exchange pushes it (its fill's or cancel's executionReport, outboundAccountPosition).
+// user-data subscriptions as the exchange pushes it (its fill's or cancel's executionReport, outboundAccountPosition); mended: a
+// margin order's the same to the account's listen-token subscriptions (nothing was pushed).
 using System.Collections.Concurrent;
 using System.Net;
 using System.Net.WebSockets;
@@ -629,7 +630,8 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
     }
 
     /// <summary>
-    /// What the exchange pushes to the account's spot user-data subscriptions when an order is placed or cancelled: its
+    /// What the exchange pushes to the account's user-data subscriptions of the order's market (spot, or margin by listen
+    /// token) when an order is placed or cancelled: its
     /// executionReport (TRADE where it filled at once, CANCELED where it was cancelled), then outboundAccountPosition, the
     /// balances of the assets it moved after the change. The NEW report is left out: the part compares the stream's
     /// statuses with hidden strings (markers here), and a report under the exchange's text marks the order as moved on, so
@@ -654,7 +656,7 @@ public sealed partial class BinanceTestServer : IAsyncDisposable
             });
         }
         foreach (var e in events)
-            Push(x => x.Account == account && x.UserDataMarket == "spot", new JsonObject { ["subscriptionId"] = 0, ["event"] = e });
+            Push(x => x.Account == account && x.UserDataMarket == o.Market, new JsonObject { ["subscriptionId"] = 0, ["event"] = e });
         return o;
     }
 }

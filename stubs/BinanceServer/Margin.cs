@@ -1,7 +1,8 @@
 // Stands in for the exchange's cross margin REST API (/sapi/v1/margin, signed) for tests: the cross margin pairs, the
 // margin account (its assets as the account's balances, with what it owes), an empty isolated margin account, listen
 // tokens (their streams subscribed on the WebSocket API), margin orders settled against the balances as spot orders
-// are (a borrowing side effect first lends what the order lacks), loans and repayments, and the order and trade history (a filled order is one trade). On 127.0.0.1 (the server's own listener).
+// are (a borrowing side effect first lends what the order lacks; mended: their fills and cancels pushed to the listen-token
+// stream as spot's are), loans and repayments, and the order and trade history (a filled order is one trade). On 127.0.0.1 (the server's own listener).
 using System.Collections.Concurrent;
 using System.Text.Json.Nodes;
 using static BinanceServer.MarketState;
@@ -38,12 +39,12 @@ public sealed partial class BinanceTestServer
         }));
         Rest("GET", "/sapi/v1/margin/openOrders", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.OpenOrders(a, MarginMarket, false, TradingState.Get(p, "symbol")).Select(o => (JsonNode)MarginOrder(o)).ToArray())));
         Rest("GET", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.QueryOrder(a, MarginMarket, p))));
-        Rest("POST", "/sapi/v1/margin/order", 6, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.NewOrder(a, MarginMarket, p, Now, false))));
+        Rest("POST", "/sapi/v1/margin/order", 6, ctx => Signed(ctx, (a, p) => MarginOrder(PushSpotUserData(a, Trading.NewOrder(a, MarginMarket, p, Now, false)))));
         Rest("POST", "/sapi/v1/margin/loan", 100, ctx => Signed(ctx, (a, p) => Transaction(p, (asset, amount) => Trading.Borrow(a, asset, amount))));
         Rest("POST", "/sapi/v1/margin/repay", 100, ctx => Signed(ctx, (a, p) => Transaction(p, (asset, amount) => Trading.Repay(a, asset, amount))));
         Rest("GET", "/sapi/v1/margin/allOrders", 10, ctx => Signed(ctx, (a, p) => new JsonArray(Trading.History(a, MarginMarket, p, false).Select(o => (JsonNode)MarginOrder(o)).ToArray())));
         Rest("GET", "/sapi/v1/margin/myTrades", 10, ctx => Signed(ctx, (a, p) => AccountTrades(a, MarginMarket, p)));
-        Rest("DELETE", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(Trading.CancelOrder(a, MarginMarket, p, Now, false))));
+        Rest("DELETE", "/sapi/v1/margin/order", 10, ctx => Signed(ctx, (a, p) => MarginOrder(PushSpotUserData(a, Trading.CancelOrder(a, MarginMarket, p, Now, false)))));
     }
 
     /// <summary>The account's fills on a market (one per filled order, at its average price), as myTrades lists them.</summary>

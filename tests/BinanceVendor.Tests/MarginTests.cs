@@ -38,20 +38,28 @@ public sealed class MarginTests
             if (trading != null)
                 return trading;
 
-            fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
-            낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress;
-            var tradingItem = new SelectItem("{냡}", "{냡}");
-            return trading = Connect(new List<SettingItem>
-            {
-                new SettingItemGroup("{냧}", new List<SettingItem>
-                {
-                    new SettingItemRadioLocalized(Vendor.CONNECTION, tradingItem, new List<SelectItem> { new("{냤}", "{냤}"), tradingItem }, 0),
-                    new SettingItemString("{넌냉}", ApiKey, 0),
-                    new SettingItemPassword("{넌넆}", new PasswordHolder(SecretKey, false, null), 0),
-                }, 0),
-                new SettingItemGroup("{넑}", new List<SettingItem> { new SettingItemBoolean("{냗}", true, 0) }, 0), // auto-borrowing on
-            });
+            return trading = Connect(ApiKey, SecretKey);
         }
+    }
+
+    /// <summary>A margin trading connection of its own account (10000 USDT and 1 BTC at the exchange) with these keys.</summary>
+    private Connection Connect(string apiKey, string secretKey)
+    {
+        fixture.Server.Trading.AddAccount(apiKey, secretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
+        // An address of its own: after a spot trading connection's on the same address, the margin stream's listen-token
+        // subscription went out as a signature subscription with the token as its API key (not traced).
+        낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress + "?margin=1";
+        var tradingItem = new SelectItem("{냡}", "{냡}");
+        return Connect(new List<SettingItem>
+        {
+            new SettingItemGroup("{냧}", new List<SettingItem>
+            {
+                new SettingItemRadioLocalized(Vendor.CONNECTION, tradingItem, new List<SelectItem> { new("{냤}", "{냤}"), tradingItem }, 0),
+                new SettingItemString("{넌냉}", apiKey, 0),
+                new SettingItemPassword("{넌넆}", new PasswordHolder(secretKey, false, null), 0),
+            }, 0),
+            new SettingItemGroup("{넑}", new List<SettingItem> { new SettingItemBoolean("{냗}", true, 0) }, 0), // auto-borrowing on
+        });
     }
 
     // Only symbols on cross margin (or isolated margin) are listed: ETHUSDT and the COIN-M contract are not.
@@ -98,6 +106,34 @@ public sealed class MarginTests
         SpotFixture.WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) == null, "the order to leave");
         Assert.Empty(fixture.Server.Trading.OpenOrders(account, "margin", false, "BTCUSDT"));
         Assert.Contains("DELETE /sapi/v1/margin/order", fixture.Server.Requests);
+    }
+
+    // A fill at the exchange moves the platform's margin balances: the exchange pushes the balances after it on the
+    // account's listen-token stream (outboundAccountPosition), from which the vendor updates its account. On an account
+    // of its own.
+    [Fact]
+    public void A_margin_market_buy_moves_the_platforms_balances()
+    {
+        var connection = Connect("margin-buyer", "margin-buyer-secret");
+        try
+        {
+            var account = (CryptoAccount)connection.BusinessObjects.Accounts.Single();
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market,
+                Quantity = 0.01, TimeInForce = TimeInForce.GTC,
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+
+            fixture.Server.Trading.TryGetAccount("margin-buyer", out var held);
+            var usdt = (double)held.Balances["USDT"].Free;
+            SpotFixture.WaitFor(() => account.TryGetAssetBalances("BTC", out var btc) && btc.TotalBalance == 1.01
+                && account.TryGetAssetBalances("USDT", out var quote) && quote.TotalBalance == usdt, "the balances after the fill");
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
     }
 
     // A buy of 1 BTC at 29000 needs more USDT than the margin account holds (nothing is borrowed without the side effect).

@@ -196,6 +196,14 @@ namespace BinanceVendor.Vendors
             return Context.Cache.AccountInfo?.Balances?.Select(b => Factory.낿(b)).ToList() ?? new List<MessageCryptoAssetBalances>();
         }
 
+        // 022: a balance update of the account stream (a fill, a cancel) reaches the platform, as the spot vendor's does.
+        private protected override void 낿(BinanceAccountUpdate accountUpdate)
+        {
+            base.낿(accountUpdate);
+            foreach (var balances in GetCryptoAssetBalances(Context.ConnectionCancellation))
+                PushMessage(balances);
+        }
+
         private protected override IList<BinanceOrder> 낿(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
         {
             // The base spot/cross orders are fetched first. Isolated orders for each pair are then
