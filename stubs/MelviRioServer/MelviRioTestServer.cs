@@ -3,7 +3,8 @@
 // and the allowed exchanges, with the trading socket address in the reply header; GET /ws upgrades to the trading
 // WebSocket, whose binary frames carry protobuf ClientRequestMsg (in) and ServerResponseMsg (out): login by token,
 // ping/pong, account list, orders and positions, order insert (accepted as submitted, with a server id and the
-// contract's feed symbol) and remove, cancel/flat, contracts by symbol or id. Balances and daily P/L are pushed after a
+// contract's feed symbol), modify (mended: it was not answered, so a revised order timed out and kept its old
+// price) and remove, cancel/flat, contracts by symbol or id. Balances and daily P/L are pushed after a
 // successful login. A market order fills at once at its contract's price (Prices, as fed): its fill report, the
 // account's position, the P/L a closing fill realizes (ticks x tick value) in the balance and the day's P/L are pushed.
 // Flat closes the account's positions of the asked contracts (all when none) that way; cancel removes its working
@@ -245,6 +246,19 @@ public sealed class MelviRioTestServer : IDisposable
                 Send(ws, reply);
                 if (info.OrderState == OrderInfoMsg.OrderStateEnum.Submitted && insert.OrderType == OrderTypeEnum.Market)
                     Fill(ws, info);
+            }
+
+            if (order.OrderModify != null && Orders.TryGetValue(order.OrderModify.OrgServerId, out var changed))
+            {
+                // the order takes the request's quantity and prices under its new client id
+                changed.PendingQty = order.OrderModify.Quantity;
+                changed.OrderPrice = order.OrderModify.Price;
+                changed.OrderLimitPrice = order.OrderModify.LimitPrice;
+                changed.SeqClientId = order.OrderModify.NewSeqClientId;
+                changed.SeqServerId = Interlocked.Increment(ref nextServerId);
+                var reply = new ServerResponseMsg();
+                reply.OrderInfoes.Add(changed);
+                Send(ws, reply);
             }
 
             if (order.OrderRemove != null && Orders.TryRemove(order.OrderRemove.OrgServerId, out var removed))

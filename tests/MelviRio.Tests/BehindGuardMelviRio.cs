@@ -65,6 +65,7 @@ public sealed class BehindGuardMelviRio : Vendor
     public override IList<MessageOpenPosition> GetPositions(CancellationToken token) => vendor.GetPositions(token);
     public override PnL CalculatePnL(PnLRequestParameters parameters) => vendor.CalculatePnL(parameters);
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters) => vendor.PlaceOrder(parameters);
+    public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters) => vendor.ModifyOrder(parameters);
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters) => vendor.CancelOrder(parameters);
     public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters) => vendor.ClosePosition(parameters);
 

@@ -138,6 +138,29 @@ public class MelviRioTests : IDisposable
         }
     }
 
+    // Job: a working order revised through the core is changed on the server, which reports it with its new price.
+    [Fact]
+    public void TradingVendor_ModifiedOrderTakesItsNewPrice()
+    {
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL);
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 4400, Quantity = 1 });
+            WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) != null);
+
+            var modified = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters(Core.Instance.GetOrderById(placed.OrderId, connection.Id)) { Price = 4410 });
+
+            Assert.Equal(TradingOperationResultStatus.Success, modified.Status);
+            Assert.Equal(4410, Assert.Single(server.Orders.Values).OrderPrice);
+            WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id)?.Price == 4410);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     [Fact]
     public void TradingVendor_OrderTheServerRefuses_FailsWithItsReason()
     {
