@@ -1,8 +1,8 @@
 // Stands in for the order service of the Valratec trading back-end that 051_BellaVio's trading side (its order-service
 // client and trading vendor) reaches over the same MQTT connection. Not the real server: it keeps accounts, balances,
 // orders, their order events, strategies and positions; hands out strategy-id ranges and accepts a submission only
-// under an unused id of a range it gave that session; fills market orders at the symbol's quote and other orders when
-// told (Fill); answers the account, order-record, strategy and position requests from what it holds, and pushes
+// under an unused id of a range it gave that session; fills market orders, and limit orders the quote crosses (mended:
+// these rested), at the symbol's quote and other orders when told (Fill); answers the account, order-record, strategy and position requests from what it holds, and pushes
 // balance, fill, strategy-event and position updates to the sessions subscribed to them. The client's message names,
 // parameter keys and value wrappers are hidden strings: the caller hands over which marker names what (TradingNames,
 // ValueWraps).
@@ -154,7 +154,8 @@ public sealed partial class BackEnd
         reply["STRATEGY_ID"] = order.StrategyId.ToString(CultureInfo.InvariantCulture);
         AddOrderEvent(order, null, null);
         PushStrategy(order, pushes, StrategyEvents(order).ToArray());
-        if (order.OrderType == "1" && Quotes.TryGetValue(symbol, out var quote) && (order.Side == "1" ? quote["ASK"] : quote["BID"]) is JValue { Type: JTokenType.Float or JTokenType.Integer } price)
+        if (order.OrderType is "1" or "2" && Quotes.TryGetValue(symbol, out var quote) && (order.Side == "1" ? quote["ASK"] : quote["BID"]) is JValue { Type: JTokenType.Float or JTokenType.Integer } price
+            && (order.OrderType == "1" || (order.Side == "1" ? (double)price <= order.Price : (double)price >= order.Price)))
             ApplyFill(order, (double)price, order.Quantity, pushes);
     }
 

@@ -70,6 +70,16 @@ public sealed class TradingTests : IAsyncLifetime
     }
 
     [Fact]
+    public void LimitOrderCrossingTheQuote_FillsAtOnce()
+    {
+        Assert.Equal(TradingOperationResultStatus.Success, Place(Side.Sell, Limit, 1, 5000).Status);
+
+        var trade = WaitFor(() => connection.BusinessObjects.Trades.SingleOrDefault());
+        Assert.Equal((5000.25, 1d, Side.Sell), (trade.Price, trade.Quantity, trade.Side));
+        Assert.Equal("2", Assert.Single(server.Orders.Values).Status);
+    }
+
+    [Fact]
     public async Task CancelOfAnOrderFilledMeanwhile_IsRefusedWithTheBackEndsReason()
     {
         Place(Side.Sell, Limit, 1, 5010);
