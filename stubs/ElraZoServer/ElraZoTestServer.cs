@@ -7,8 +7,9 @@
 // securities, option contracts, trades (from which quotes, time and sales, and bars are computed), accounts with cash,
 // orders and positions, account history and closed positions (gain/loss), and the fundamentals of symbols: their
 // companies' calendar events, their share classes' valuation ratios and corporate actions (stock splits, a merger);
-// the market calendar has weekdays open. A market order fills at the symbol's last trade price; a limit order
-// fills at once where it crosses the last price, else stays open until cancelled. Lists of one are sent as bare
+// the market calendar has weekdays open. A market order fills at the symbol's quote (a buy at the ask, a sell at the
+// bid; the last trade price where no quote is set; mended: it filled at the last trade although a quote was set); a
+// limit order fills at once where it crosses that price, else stays open until cancelled. Lists of one are sent as bare
 // objects and empty sections as "null", as the brokerage does. Times of time-and-sales requests are exchange time
 // (America/New_York); the replies' timestamps are Unix milliseconds.
 using System.Globalization;
@@ -509,8 +510,9 @@ public sealed class ElraZoTestServer : LocalServer
             order["option_symbol"] = symbol;
         account.Orders.Add(order);
 
-        var last = LastPrice(symbol);
         var buy = side.StartsWith("buy");
+        // a buy takes the quoted ask, a sell the bid; the last trade where no quote is set
+        var last = quotes.TryGetValue(symbol, out var bbo) ? (buy ? bbo.Ask : bbo.Bid) : LastPrice(symbol);
         if (type == "market" || (type == "limit" && !double.IsNaN(last) && (buy ? last <= (double)order["price"] : last >= (double)order["price"])))
             Fill(account, order, symbol, buy ? quantity : -quantity, type == "market" ? last : (double)order["price"]);
         PushOrderEvent(account, order);

@@ -135,6 +135,21 @@ public sealed class ElraZoVendorTests
     }
 
     [Fact]
+    public void MarketOrderFillsAtTheQuote()
+    {
+        // the brokerage quotes MSFT 399.50/400.50 (its last trade 400): a buy takes the ask, a sell (closing it) the bid
+        foreach (var side in new[] { Side.Buy, Side.Sell })
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Symbol("MSFT"), Account = fixture.Connection.BusinessObjects.GetAccount(ElraZoFixture.AccountId), Side = side,
+                OrderTypeId = OrderType.Market, Quantity = 4, TimeInForce = TimeInForce.GoodForDay
+            }).Status);
+
+        var trades = fixture.Connection.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddDays(-1), To = DateTime.UtcNow.AddDays(1) });
+        Assert.Equal(new[] { 400.50, 399.50 }, trades.Where(t => t.Symbol?.Name == "MSFT" && Math.Abs(t.Quantity) == 4).OrderBy(t => t.Side).Select(t => t.Price));
+    }
+
+    [Fact]
     public void ListsOptionSeriesAndStrikesWithoutZeroStrikes()
     {
         var vendor = new ElraZo();
@@ -170,7 +185,7 @@ public sealed class ElraZoVendorTests
             From = DateTime.UtcNow.AddDays(-1), To = DateTime.UtcNow.AddDays(1)
         });
         var buy = trades.First(t => t.Symbol?.Name == "AAPL");
-        Assert.Equal((171.00, 10d), (buy.Price, buy.Quantity));
+        Assert.Equal((170.30, 10d), (buy.Price, buy.Quantity));
     }
 
     [Fact]
