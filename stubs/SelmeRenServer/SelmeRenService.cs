@@ -12,7 +12,8 @@
 //   A REST call with an unknown sid answers {results:{error:{faultcode,faultstring}}}.
 //   WS   /cache/stream/v1                  the stream stand-in's format (stubs/SelmeRenStreamer/Client.cs): login,
 //                                          subscribe/unsubscribe; quotes, trades, price data and book orders pushed
-//                                          to the subscribers of their type.
+//                                          to the subscribers of their type; a new quote subscriber gets the current
+//                                          quote (mended: it got nothing until the next quote was published).
 // Bars are computed from the published trades (UTC days; intervals of N minutes).
 using System.Collections.Concurrent;
 using System.Globalization;
@@ -42,6 +43,7 @@ namespace SelmeRenServer
         private readonly List<Instrument> instruments = new List<Instrument>();
         private readonly List<Trade> trades = new List<Trade>();
         private readonly List<StreamClient> streams = new List<StreamClient>();
+        private readonly ConcurrentDictionary<string, JObject> quotes = new ConcurrentDictionary<string, JObject>();
         private long nextTradeId;
         private WebApplication app;
 
@@ -133,10 +135,10 @@ namespace SelmeRenServer
             });
         }
 
-        /// <summary>A best bid and ask, streamed to the quote subscribers.</summary>
+        /// <summary>A best bid and ask, kept as the symbol's current quote and streamed to the quote subscribers.</summary>
         public void PublishQuote(string symbol, double bid, double bidSize, double ask, double askSize, DateTime utcTime)
         {
-            Broadcast(symbol, "MSG_TYPE_QUOTE", new JObject
+            Broadcast(symbol, "MSG_TYPE_QUOTE", quotes[symbol] = new JObject
             {
                 ["type"] = "quote",
                 ["symbol"] = symbol,
@@ -290,18 +292,25 @@ namespace SelmeRenServer
                         case "unsubscribe":
                             if (!client.LoggedIn)
                                 break;
+                            var current = new List<JObject>();
                             lock (locker)
                             {
                                 foreach (var symbol in message["symbols"].Values<string>())
                                     foreach (var type in message["types"].Values<string>())
                                     {
                                         if ((string)message["action"] == "subscribe")
-                                            client.Subscriptions.Add((symbol, type));
+                                        {
+                                            // a new quote subscriber gets the symbol's current quote
+                                            if (client.Subscriptions.Add((symbol, type)) && type == "MSG_TYPE_QUOTE" && quotes.TryGetValue(symbol, out var quote))
+                                                current.Add(quote);
+                                        }
                                         else
                                             client.Subscriptions.Remove((symbol, type));
                                     }
                                 Monitor.PulseAll(locker);
                             }
+                            foreach (var quote in current)
+                                await SendAsync(client, quote);
                             break;
                     }
                 }

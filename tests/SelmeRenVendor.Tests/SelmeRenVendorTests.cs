@@ -134,6 +134,29 @@ public class SelmeRenVendorTests : IClassFixture<SelmeRenServiceFixture>
     }
 
     [Fact]
+    public void NewQuoteSubscriberGetsTheCurrentQuote()
+    {
+        fixture.Server.PublishQuote("SPY", 501.10, 40, 501.20, 60, DateTime.UtcNow);
+        var connection = CreateConnection(SelmeRenServiceFixture.Password);
+        Assert.True(connection.Connect().Success);
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol("SPY");
+            var quotes = new BlockingCollection<Quote>();
+            QuoteHandler onQuote = (s, q) => quotes.Add(q);
+            symbol.NewQuote += onQuote;
+
+            Assert.True(quotes.TryTake(out var quote, Wait));
+            Assert.Equal((501.10, 40d, 501.20, 60d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+            symbol.NewQuote -= onQuote;
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    [Fact]
     public void LoadsDailyBarsOfAPeriod()
     {
         var today = DateTime.UtcNow.Date;
