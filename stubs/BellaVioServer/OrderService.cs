@@ -2,8 +2,10 @@
 // client and trading vendor) reaches over the same MQTT connection. Not the real server: it keeps accounts, balances,
 // orders, their order events, strategies and positions; hands out strategy-id ranges and accepts a submission only
 // under an unused id of a range it gave that session; fills market orders, and limit orders the quote crosses (mended:
-// these rested), at the symbol's quote and other orders when told (Fill); answers the account, order-record, strategy and position requests from what it holds, and pushes
-// balance, fill, strategy-event and position updates to the sessions subscribed to them. The client's message names,
+// these rested), at the symbol's quote and other orders when told (Fill), booking commission and the P/L a close
+// realises (mended: not booked) into the cash balance; answers the account, order-record, strategy and position
+// requests from what it holds, and pushes balance, fill, strategy-event and position updates to the sessions
+// subscribed to them. The client's message names,
 // parameter keys and value wrappers are hidden strings: the caller hands over which marker names what (TradingNames,
 // ValueWraps).
 using System.Collections.Concurrent;
@@ -207,16 +209,16 @@ public sealed partial class BackEnd
         var balance = Accounts[order.Account];
         balance.CashBalance -= CommissionPerContract * quantity;
         balance.Commissions += CommissionPerContract * quantity;
-        foreach (var client in Subscribers("SUBSCRIBE_ACCOUNT_BALANCE_UPDATE", order.Account))
-            pushes.Add((client, new JObject { ["MESSAGE"] = Name("BalancePush"), ["BALANCES"] = new JArray(balance.ToJson()) }));
 
         var key = (order.Account, order.Symbol);
         if (!positions.TryGetValue(key, out var lots))
             positions[key] = lots = new();
         double signed = order.Side == "1" ? quantity : -quantity;
+        double pointValue = Definitions.TryGetValue(order.Symbol, out var definition) ? definition.MinPriceIncrementValue / definition.MinPriceIncrement : 1;
         while (signed != 0 && lots.Count > 0 && Math.Sign(lots[0].Quantity) != Math.Sign(signed))
         {
             double closed = Math.Sign(signed) * Math.Min(Math.Abs(signed), Math.Abs(lots[0].Quantity));
+            balance.CashBalance -= closed * (price - lots[0].Price) * pointValue; // the P/L the close realises
             lots[0] = lots[0] with { Quantity = lots[0].Quantity + closed };
             signed -= closed;
             if (lots[0].Quantity == 0)
@@ -224,6 +226,8 @@ public sealed partial class BackEnd
         }
         if (signed != 0)
             lots.Add(new Lot(order.OrderId + "-" + order.Filled.ToString(CultureInfo.InvariantCulture), price, signed, DateTime.UtcNow, order.OrderId));
+        foreach (var client in Subscribers("SUBSCRIBE_ACCOUNT_BALANCE_UPDATE", order.Account))
+            pushes.Add((client, new JObject { ["MESSAGE"] = Name("BalancePush"), ["BALANCES"] = new JArray(balance.ToJson()) }));
         foreach (var client in Subscribers("SUBSCRIBE_POSITIONS_UPDATE", order.Account))
             pushes.Add((client, new JObject { ["MESSAGE"] = Name("PositionsPush"), ["MSG_TYPE"] = "UPDATE", ["POSITION_SET_UPDATES"] = new JArray(PositionSet(key)) }));
     }

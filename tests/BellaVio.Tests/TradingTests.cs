@@ -80,6 +80,17 @@ public sealed class TradingTests : IAsyncLifetime
     }
 
     [Fact]
+    public void ClosingFill_BooksItsRealisedPnLIntoTheBalance()
+    {
+        Place(Side.Buy, Market, 2);
+        WaitFor(() => connection.BusinessObjects.Positions.SingleOrDefault());
+        Place(Side.Sell, Market, 2);
+
+        // bought at the ask, sold at the bid: 2 x one tick of 12.5 lost, and 4 x 2.5 commission
+        WaitFor(() => connection.BusinessObjects.Accounts[0].Balance == TradingSetup.Cash - 25 - 10 ? "booked" : null);
+    }
+
+    [Fact]
     public async Task CancelOfAnOrderFilledMeanwhile_IsRefusedWithTheBackEndsReason()
     {
         Place(Side.Sell, Limit, 1, 5010);
