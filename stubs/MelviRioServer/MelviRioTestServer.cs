@@ -5,8 +5,9 @@
 // ping/pong, account list, orders and positions, order insert (accepted as submitted, with a server id and the
 // contract's feed symbol), modify (mended: it was not answered, so a revised order timed out and kept its old
 // price) and remove, cancel/flat, contracts by symbol or id. Balances and daily P/L are pushed after a
-// successful login. A market order fills at once at its contract's price (Prices, as fed): its fill report, the
-// account's position, the P/L a closing fill realizes (ticks x tick value) in the balance and the day's P/L are pushed.
+// successful login. A market order, and a limit order the price crosses (mended: it rested), fills at once at its
+// contract's price (Prices, as fed): its fill report, the account's position, the P/L a closing fill realizes (ticks x
+// tick value) in the balance and the day's P/L are pushed.
 // Flat closes the account's positions of the asked contracts (all when none) that way; cancel removes its working
 // orders.
 using System.Collections.Concurrent;
@@ -232,19 +233,21 @@ public sealed class MelviRioTestServer : IDisposable
                     OrderState = OrderInfoMsg.OrderStateEnum.Submitted,
                     SnapType = OrderInfoMsg.SnapTypeEnum.RealTime,
                 };
+                // a limit order its contract's price crosses fills at once, as a market order
+                var marketable = insert.OrderType == OrderTypeEnum.Market || insert.OrderType == OrderTypeEnum.Limit && Prices.TryGetValue(insert.ContractId, out var price) && (insert.Quantity > 0 ? price <= insert.Price : price >= insert.Price);
                 if (!Accounts.Any(a => a.accountNumber == insert.AccNumber))
                 {
                     info.OrderState = OrderInfoMsg.OrderStateEnum.Error;
                     info.Reason = "Unknown account";
                 }
-                else if (insert.OrderType != OrderTypeEnum.Market)
+                else if (!marketable)
                 {
                     Orders[info.OrgServerId] = info;
                 }
                 var reply = new ServerResponseMsg();
                 reply.OrderInfoes.Add(info);
                 Send(ws, reply);
-                if (info.OrderState == OrderInfoMsg.OrderStateEnum.Submitted && insert.OrderType == OrderTypeEnum.Market)
+                if (info.OrderState == OrderInfoMsg.OrderStateEnum.Submitted && marketable)
                     Fill(ws, info);
             }
 

@@ -256,6 +256,29 @@ public class MelviRioTests : IDisposable
         }
     }
 
+    // Job: a limit order its contract's price crosses fills at once at that price.
+    [Fact]
+    public void TradingVendor_LimitOrderThePriceCrosses_Fills()
+    {
+        server.Prices[55] = 4500;
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 4510, Quantity = 1
+            });
+
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            WaitFor(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 1 && p.OpenPrice == 4500));
+            Assert.Empty(server.Orders);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     // Job: closing a position sends the flat request; the stand-in flattens it at the contract's price.
     [Fact]
     public void TradingVendor_ClosePosition_FlattensIt()
