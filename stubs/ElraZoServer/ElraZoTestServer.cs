@@ -9,7 +9,8 @@
 // companies' calendar events, their share classes' valuation ratios and corporate actions (stock splits, a merger);
 // the market calendar has weekdays open. A market order fills at the symbol's quote (a buy at the ask, a sell at the
 // bid; the last trade price where no quote is set; mended: it filled at the last trade although a quote was set); a
-// limit order fills at once where it crosses that price, else stays open until cancelled. Lists of one are sent as bare
+// limit order fills at once where it crosses that price, else stays open until cancelled or revised to cross it
+// (mended: a revised one stayed open). Lists of one are sent as bare
 // objects and empty sections as "null", as the brokerage does. Times of time-and-sales requests are exchange time
 // (America/New_York); the replies' timestamps are Unix milliseconds.
 using System.Globalization;
@@ -579,6 +580,12 @@ public sealed class ElraZoTestServer : LocalServer
             order["price"] = double.Parse(p, CultureInfo.InvariantCulture);
         if (q.TryGetValue("stop", out var s))
             order["stop_price"] = double.Parse(s, CultureInfo.InvariantCulture);
+        // a limit revised to cross the quote fills at once, as when placed
+        var buy = order["side"]!.ToString().StartsWith("buy");
+        var symbol = (order["option_symbol"] ?? order["symbol"])!.ToString();
+        var touch = quotes.TryGetValue(symbol, out var bbo) ? (buy ? bbo.Ask : bbo.Bid) : LastPrice(symbol);
+        if ((string)order["type"] == "limit" && (buy ? touch <= (double)order["price"] : touch >= (double)order["price"]))
+            Fill(account, order, symbol, buy ? (int)order["quantity"] : -(int)order["quantity"], (double)order["price"]);
         PushOrderEvent(account, order);
         return Ok(new JsonObject { ["order"] = new JsonObject { ["id"] = (int)order["id"], ["status"] = "ok" } });
     }

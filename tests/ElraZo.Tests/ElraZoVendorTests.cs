@@ -150,6 +150,25 @@ public sealed class ElraZoVendorTests
     }
 
     [Fact]
+    public void LimitOrderRevisedToCrossTheQuoteFills()
+    {
+        var msft = fixture.Symbol("MSFT");
+        var account = fixture.Connection.BusinessObjects.GetAccount(ElraZoFixture.AccountId);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = msft, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 380, Quantity = 1, TimeInForce = TimeInForce.GoodForDay });
+
+        var revised = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters
+        {
+            OrderId = placed.OrderId, Symbol = msft, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 401, Quantity = 1, TimeInForce = TimeInForce.GoodForDay
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Success, revised.Status);
+        Assert.Equal("filled", fixture.Server.OrderStatus(int.Parse(placed.OrderId)));
+        // the bought share sold back, as the other tests expect no MSFT held
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = msft, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 1, TimeInForce = TimeInForce.GoodForDay });
+        Assert.False(fixture.Server.HasPosition(ElraZoFixture.AccountId, "MSFT"));
+    }
+
+    [Fact]
     public void ListsOptionSeriesAndStrikesWithoutZeroStrikes()
     {
         var vendor = new ElraZo();
