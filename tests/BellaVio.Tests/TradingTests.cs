@@ -70,6 +70,27 @@ public sealed class TradingTests : IAsyncLifetime
     }
 
     [Fact]
+    public void LimitOrderCrossingTheQuote_FillsAtOnce()
+    {
+        Assert.Equal(TradingOperationResultStatus.Success, Place(Side.Sell, Limit, 1, 5000).Status);
+
+        var trade = WaitFor(() => connection.BusinessObjects.Trades.SingleOrDefault());
+        Assert.Equal((5000.25, 1d, Side.Sell), (trade.Price, trade.Quantity, trade.Side));
+        Assert.Equal("2", Assert.Single(server.Orders.Values).Status);
+    }
+
+    [Fact]
+    public void ClosingFill_BooksItsRealisedPnLIntoTheBalance()
+    {
+        Place(Side.Buy, Market, 2);
+        WaitFor(() => connection.BusinessObjects.Positions.SingleOrDefault());
+        Place(Side.Sell, Market, 2);
+
+        // bought at the ask, sold at the bid: 2 x one tick of 12.5 lost, and 4 x 2.5 commission
+        WaitFor(() => connection.BusinessObjects.Accounts[0].Balance == TradingSetup.Cash - 25 - 10 ? "booked" : null);
+    }
+
+    [Fact]
     public async Task CancelOfAnOrderFilledMeanwhile_IsRefusedWithTheBackEndsReason()
     {
         Place(Side.Sell, Limit, 1, 5010);

@@ -135,6 +135,40 @@ public sealed class ElraZoVendorTests
     }
 
     [Fact]
+    public void MarketOrderFillsAtTheQuote()
+    {
+        // the brokerage quotes MSFT 399.50/400.50 (its last trade 400): a buy takes the ask, a sell (closing it) the bid
+        foreach (var side in new[] { Side.Buy, Side.Sell })
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = fixture.Symbol("MSFT"), Account = fixture.Connection.BusinessObjects.GetAccount(ElraZoFixture.AccountId), Side = side,
+                OrderTypeId = OrderType.Market, Quantity = 4, TimeInForce = TimeInForce.GoodForDay
+            }).Status);
+
+        var trades = fixture.Connection.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddDays(-1), To = DateTime.UtcNow.AddDays(1) });
+        Assert.Equal(new[] { 400.50, 399.50 }, trades.Where(t => t.Symbol?.Name == "MSFT" && Math.Abs(t.Quantity) == 4).OrderBy(t => t.Side).Select(t => t.Price));
+    }
+
+    [Fact]
+    public void LimitOrderRevisedToCrossTheQuoteFills()
+    {
+        var msft = fixture.Symbol("MSFT");
+        var account = fixture.Connection.BusinessObjects.GetAccount(ElraZoFixture.AccountId);
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = msft, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 380, Quantity = 1, TimeInForce = TimeInForce.GoodForDay });
+
+        var revised = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters
+        {
+            OrderId = placed.OrderId, Symbol = msft, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 401, Quantity = 1, TimeInForce = TimeInForce.GoodForDay
+        });
+
+        Assert.Equal(TradingOperationResultStatus.Success, revised.Status);
+        Assert.Equal("filled", fixture.Server.OrderStatus(int.Parse(placed.OrderId)));
+        // the bought share sold back, as the other tests expect no MSFT held
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = msft, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Market, Quantity = 1, TimeInForce = TimeInForce.GoodForDay });
+        Assert.False(fixture.Server.HasPosition(ElraZoFixture.AccountId, "MSFT"));
+    }
+
+    [Fact]
     public void ListsOptionSeriesAndStrikesWithoutZeroStrikes()
     {
         var vendor = new ElraZo();
@@ -170,7 +204,7 @@ public sealed class ElraZoVendorTests
             From = DateTime.UtcNow.AddDays(-1), To = DateTime.UtcNow.AddDays(1)
         });
         var buy = trades.First(t => t.Symbol?.Name == "AAPL");
-        Assert.Equal((171.00, 10d), (buy.Price, buy.Quantity));
+        Assert.Equal((170.30, 10d), (buy.Price, buy.Quantity));
     }
 
     [Fact]

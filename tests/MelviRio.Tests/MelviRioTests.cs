@@ -138,6 +138,29 @@ public class MelviRioTests : IDisposable
         }
     }
 
+    // Job: a working order revised through the core is changed on the server, which reports it with its new price.
+    [Fact]
+    public void TradingVendor_ModifiedOrderTakesItsNewPrice()
+    {
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL);
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 4400, Quantity = 1 });
+            WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id) != null);
+
+            var modified = Core.Instance.ModifyOrder(new ModifyOrderRequestParameters(Core.Instance.GetOrderById(placed.OrderId, connection.Id)) { Price = 4410 });
+
+            Assert.Equal(TradingOperationResultStatus.Success, modified.Status);
+            Assert.Equal(4410, Assert.Single(server.Orders.Values).OrderPrice);
+            WaitFor(() => Core.Instance.GetOrderById(placed.OrderId, connection.Id)?.Price == 4410);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     [Fact]
     public void TradingVendor_OrderTheServerRefuses_FailsWithItsReason()
     {
@@ -226,6 +249,29 @@ public class MelviRioTests : IDisposable
             WaitFor(() => account.Balance == 50 && connection.BusinessObjects.Positions.Single().Quantity == 1);
             WaitFor(() => connection.BusinessObjects.Trades.Length == 2);
             Assert.Equal(50, connection.BusinessObjects.Trades.Single(t => t.Side == Side.Sell).GrossPnl.Value);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
+    // Job: a limit order its contract's price crosses fills at once at that price.
+    [Fact]
+    public void TradingVendor_LimitOrderThePriceCrosses_Fills()
+    {
+        server.Prices[55] = 4500;
+        var connection = ConnectTradingVendor();
+        try
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol(BehindGuardMelviRio.SYMBOL), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 4510, Quantity = 1
+            });
+
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            WaitFor(() => connection.BusinessObjects.Positions.Any(p => p.Quantity == 1 && p.OpenPrice == 4500));
+            Assert.Empty(server.Orders);
         }
         finally
         {
