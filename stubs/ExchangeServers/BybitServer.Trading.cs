@@ -7,8 +7,9 @@
 // a market order fills at the last published trade price. A linear contract's fill changes its position (one-way:
 // size and average price, pushed on the position topic); its order needs the margin (price x quantity / leverage)
 // free in the settle coin. A fill is pushed on the execution topic with its taker fee (the fee-rate route's rate, in the
-// coin it brings in: the base coin of a spot buy, else the quote or settle coin); a spot fill's wallet takes the fee (a
-// linear fill's wallet is not booked here, its fee nor its PnL).
+// coin it brings in: the base coin of a spot buy, else the quote or settle coin); the fill's wallet takes the fee and is
+// pushed. Mended: a linear fill's settle coin now pays its fee, takes the P/L a close realises and locks the position's
+// margin (price x size / leverage).
 using System.Globalization;
 using System.Text.Json.Nodes;
 
@@ -177,7 +178,7 @@ public partial class BybitServer
                     // a contract without a position is listed flat (size 0) with its leverage, as the exchange lists it
                     if (q["category"] == "linear")
                         foreach (var instrument in Instruments("linear").Where(i => !positions.ContainsKey((string)i["symbol"])))
-                            list.Add(Fill((string)instrument["symbol"], 0, 0, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()));
+                            list.Add(Fill((string)instrument["symbol"], 0, 0, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), out _));
                 }
                 return Ok(new JsonObject { ["category"] = q["category"], ["list"] = list, ["nextPageCursor"] = "" });
             }
@@ -278,6 +279,7 @@ public partial class BybitServer
         string baseCoin = (string)instrument["baseCoin"], quoteCoin = (string)instrument["quoteCoin"];
         var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
         JsonObject order, position = null, execution = null;
+        double realised = 0;
         lock (accountLock)
         {
             double price;
@@ -327,7 +329,7 @@ public partial class BybitServer
 
             if (type == "Market" && linear)
             {
-                position = Fill(symbol, side == "Buy" ? baseQty : -baseQty, price, now);
+                position = Fill(symbol, side == "Buy" ? baseQty : -baseQty, price, now, out realised);
                 order["orderStatus"] = "Filled";
                 order["avgPrice"] = Num(price);
                 order["leavesQty"] = "0";
@@ -351,8 +353,7 @@ public partial class BybitServer
             {
                 var feeCoin = !linear && side == "Buy" ? baseCoin : linear ? settleCoin : quoteCoin;
                 var fee = (feeCoin == baseCoin ? baseQty : baseQty * price) * TakerFeeRate;
-                if (!linear)
-                    balances[feeCoin] = balances.GetValueOrDefault(feeCoin) - fee;
+                balances[feeCoin] = balances.GetValueOrDefault(feeCoin) - fee + realised;
                 execution = new JsonObject
                 {
                     ["category"] = category, ["symbol"] = symbol, ["orderId"] = (string)order["orderId"], ["orderLinkId"] = (string)order["orderLinkId"],
@@ -369,7 +370,7 @@ public partial class BybitServer
             PushPrivate("execution", execution);
         if (position != null)
             PushPrivate("position", position);
-        else if ((string)order["orderStatus"] == "Filled")
+        if ((string)order["orderStatus"] == "Filled")
             PushPrivate("wallet", WalletBalance("UNIFIED")["list"]![0]!.AsObject());
         return TradeReply(reqId, op, 0, "OK", new JsonObject { ["orderId"] = (string)order["orderId"], ["orderLinkId"] = (string)order["orderLinkId"] });
     }
@@ -394,9 +395,9 @@ public partial class BybitServer
 
     /// <summary>
     /// A fill of a linear contract in one-way mode: the signed quantity joins the position (the average price follows
-    /// the quantity that adds to it; a position that flips side opens at the fill price).
+    /// the quantity that adds to it; a position that flips side opens at the fill price); the part it closes realises its P/L.
     /// </summary>
-    private JsonObject Fill(string symbol, double signedQty, double price, long now)
+    private JsonObject Fill(string symbol, double signedQty, double price, long now, out double realised)
     {
         double size = 0, average = 0;
         if (positions.TryGetValue(symbol, out var old))
@@ -406,6 +407,7 @@ public partial class BybitServer
         }
 
         double newSize = size + signedQty;
+        realised = Math.Sign(signedQty) == -Math.Sign(size) ? Math.Min(Math.Abs(size), Math.Abs(signedQty)) * Math.Sign(size) * (price - average) : 0;
         if (Math.Sign(newSize) != Math.Sign(size))
             average = newSize == 0 ? 0 : price;
         else if (Math.Abs(newSize) > Math.Abs(size))
@@ -432,7 +434,7 @@ public partial class BybitServer
     }
 
     /// <summary>What open orders lock of a coin: the quote coin of buys (price x leaves), the base coin of sells; the
-    /// settle coin of linear orders (their margin).</summary>
+    /// settle coin of linear orders and positions (their margin).</summary>
     private double Locked(string coin)
     {
         double locked = 0;
@@ -453,6 +455,9 @@ public partial class BybitServer
             else if ((string)order["side"] == "Sell" && (string)instrument["baseCoin"] == coin)
                 locked += leaves;
         }
+        foreach (var position in positions.Values)
+            if ((string)Instruments("linear").FirstOrDefault(i => (string)i["symbol"] == (string)position["symbol"])?["settleCoin"] == coin)
+                locked += Parse(position["size"]) * Parse(position["avgPrice"]) / Leverage;
         return locked;
     }
 

@@ -195,27 +195,50 @@ public sealed class BybitVendorTests
         }
     }
 
+    // job: a contract's fills book into the settle coin's wallet: the open position's margin (0.02 x 30000 / 10) is
+    // held, each fill's taker fee (0.001 of its value) is paid and the close realises its P/L (0.02 x 1000). On a server
+    // and account of their own (the fills change the wallet other tests read).
     [Fact]
-    public void LinearMarketOrder_OpensPosition_ThenClosed()
+    public void LinearMarketOrder_OpensPosition_ThenClosed_WalletBooksMarginFeesAndPnl()
     {
-        var account = Assert.Single(fixture.Connection.BusinessObjects.Accounts);
-        var contract = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SWAP");
-        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("position").Length > 0, 60000));
-        Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishTrade("BTCUSDT", 30000, 1, "Buy") >= 0, 60000));
-
-        // the listed market type's id (the marker of its hidden accessor)
-        var market = contract.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
-        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        using var server = new ExchangeServers.BybitServer(BybitFixture.ApiKey, BybitFixture.Secret);
+        BybitFixture.AddInstruments(server);
+        server.SetBalance("USDT", 1019);
+        var connection = BybitFixture.CreateConnection(server, BybitFixture.ApiKey, BybitFixture.Secret);
+        Assert.True(connection.Connect().Success);
+        try
         {
-            Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = market, Quantity = 0.02, TimeInForce = TimeInForce.IOC
-        });
-        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
-        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
-        var position = Core.Instance.Positions.Single(p => p.Symbol == contract);
-        Assert.Equal((Side.Buy, 0.02, 30000d), (position.Side, position.Quantity, position.OpenPrice));
+            var account = (CryptoAccount)Assert.Single(connection.BusinessObjects.Accounts);
+            var contract = connection.BusinessObjects.GetSymbol("BTCUSDT_SWAP");
+            Assert.True(SpinWait.SpinUntil(() => server.SubscribersOf("position").Length > 0 && server.SubscribersOf("wallet").Length > 0, 60000));
+            server.PublishTrade("BTCUSDT", 30000, 1, "Buy");
 
-        var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
-        Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
-        Assert.True(SpinWait.SpinUntil(() => !Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
+            // the listed market type's id (the marker of its hidden accessor)
+            var market = contract.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = market, Quantity = 0.02, TimeInForce = TimeInForce.IOC
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+            Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
+            var position = Core.Instance.Positions.Single(p => p.Symbol == contract);
+            Assert.Equal((Side.Buy, 0.02, 30000d), (position.Side, position.Quantity, position.OpenPrice));
+            Assert.True(SpinWait.SpinUntil(() => account.TryGetAssetBalances("USDT (unified)", out var b) && Math.Round(b.TotalBalance, 6) == 1018.4, 60000),
+                "fee: " + (account.TryGetAssetBalances("USDT (unified)", out var u) ? u.TotalBalance : double.NaN));
+            Assert.True(account.TryGetAssetBalances("USDT (unified)", out var usdt));
+            Assert.Equal(60, Math.Round(usdt.ReservedBalance, 6));
+
+            server.PublishTrade("BTCUSDT", 31000, 1, "Buy");
+            var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
+            Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+            Assert.True(SpinWait.SpinUntil(() => !Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
+            Assert.True(SpinWait.SpinUntil(() => account.TryGetAssetBalances("USDT (unified)", out var b) && Math.Round(b.TotalBalance, 6) == 1037.78, 60000),
+                "P/L: " + (account.TryGetAssetBalances("USDT (unified)", out var w) ? w.TotalBalance : double.NaN));
+            Assert.Equal(0, Math.Round(usdt.ReservedBalance, 6));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
     }
 }
