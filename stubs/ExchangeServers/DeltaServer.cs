@@ -4,7 +4,9 @@
 // added to it (candles are aggregated from the held trades per the requested resolution). Private requests need the
 // api-key, timestamp and signature headers: the signature is the HMAC-SHA256 (hex) with the account's secret of
 // method + timestamp + path + ("?" + query for GET, the JSON body otherwise). Orders are kept and worked here: a
-// market order fills at the symbol's last trade price, moves the position, books the P/L it realizes into the settling
+// market order, or a limit order that crosses the published quote, fills at once at the quote's best offer (a buy) or
+// bid (a sell), where none was published at the symbol's last trade price (mended: a market order took the last trade
+// although a quote was published, a crossing limit order rested), moves the position, books the P/L it realizes into the settling
 // asset's balance and is kept as a fill (/fills lists them by time); a working limit order holds its margin. The stream
 // answers ping, subscribe and unsubscribe (channels with symbols), and auth (the HMAC of "GET" + timestamp + "/live");
 // it pushes what the tests publish (trades, quotes) and the account's order, position and margin (balance) changes to
@@ -29,6 +31,7 @@ public class DeltaServer : LocalServer
     private readonly Dictionary<long, JsonObject> orders = new();
     private readonly Dictionary<long, (double Size, double EntryPrice)> positions = new();
     private readonly List<(long Micros, JsonObject Fill)> fills = new();
+    private readonly Dictionary<string, (double Bid, double Ask)> quotes = new();
     private long nextOrderId = 1000;
 
     public DeltaServer(string apiKey, string secretKey, long userId = 77)
@@ -95,9 +98,12 @@ public class DeltaServer : LocalServer
         Publish("all_trades", symbol, TradeJson(symbol, micros, price, size, buyerTaker));
     }
 
-    /// <summary>Pushes the best bid and ask to the streams subscribed to the symbol's l1 order book.</summary>
+    /// <summary>Holds the best bid and ask (orders fill against them) and pushes them to the streams subscribed to the symbol's l1 order book.</summary>
     public void PublishQuote(string symbol, double bid, double bidSize, double ask, double askSize)
-        => Publish("l1_orderbook", symbol, new JsonObject
+    {
+        lock (locker)
+            quotes[symbol] = (bid, ask);
+        Publish("l1_orderbook", symbol, new JsonObject
         {
             ["best_bid"] = Num(bid),
             ["bid_qty"] = Num(bidSize),
@@ -105,6 +111,7 @@ public class DeltaServer : LocalServer
             ["ask_qty"] = Num(askSize),
             ["timestamp"] = NowMicros()
         });
+    }
 
     /// <summary>Open streams subscribed to the channel for the symbol.</summary>
     public int SubscribersOf(string channel, string symbol)
@@ -350,10 +357,13 @@ public class DeltaServer : LocalServer
                 ["created_at"] = now.ToString("O", CultureInfo.InvariantCulture)
             };
 
-            if (type == "market_order" && body["stop_order_type"] == null)
+            var quoted = quotes.TryGetValue(symbol, out var quote);
+            var best = side == "buy" ? quote.Ask : quote.Bid;
+            var crosses = type == "limit_order" && quoted && (side == "buy" ? Dbl(body["limit_price"]) >= best : Dbl(body["limit_price"]) <= best);
+            if ((type == "market_order" || crosses) && body["stop_order_type"] == null)
             {
-                // a market order fills at once at the symbol's last trade price
-                var last = trades.Where(t => t.Symbol == symbol).OrderBy(t => t.Micros).Select(t => (double?)t.Price).LastOrDefault();
+                // a market order (or a limit order crossing the quote) fills at once at the quote's best price, else at the symbol's last trade price
+                var last = quoted ? best : trades.Where(t => t.Symbol == symbol).OrderBy(t => t.Micros).Select(t => (double?)t.Price).LastOrDefault();
                 if (last == null)
                     return Error(400, "no_liquidity");
                 order["unfilled_size"] = 0.0;

@@ -162,4 +162,41 @@ public sealed class DeltaVendorTests
             connection.Disconnect();
         }
     }
+
+    // job: orders that meet the exchange's best bid/offer fill there at once: a market buy takes the offer (105, not the
+    // last trade 103), a limit sell below the bid (100 < 104) fills at the bid and closes the position, realizing
+    // 5 x 0.001 x (104 - 105) USD. On a server and account of their own.
+    [Fact]
+    public void MarketAndCrossingLimitOrders_FillAtTheBestBidOrOffer()
+    {
+        using var server = new ExchangeServers.DeltaServer(DeltaFixture.ApiKey, DeltaFixture.Secret);
+        server.AddAsset(1, "BTC", "Bitcoin", 8);
+        server.AddAsset(3, "USD", "US Dollar", 6);
+        server.AddPerpetual(27, "BTCUSD", "Bitcoin Perpetual", 1, 3, 0.5, 0.001);
+        server.SetBalance(3, 1000);
+        server.AddTrade("BTCUSD", DateTime.UtcNow, 103, 1, true);
+        server.PublishQuote("BTCUSD", 104, 10, 105, 10);
+        var connection = BehindGuardDeltaVendor.CreateConnection(server.RestUrl, server.StreamUrl, DeltaFixture.ApiKey, DeltaFixture.Secret);
+        Assert.True(connection.Connect().Success);
+        try
+        {
+            var account = (CryptoAccount)connection.BusinessObjects.Accounts.Single();
+            Assert.True(account.TryGetAssetBalances("3", out var usd));
+            var btc = connection.BusinessObjects.GetSymbol("27");
+
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5 }).Status);
+            fixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", connection.Id) != null, "the position");
+            Assert.Equal(105d, Core.Instance.GetPositionById("BTCUSD", connection.Id).OpenPrice);
+
+            Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = btc, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 100, Quantity = 5, TimeInForce = TimeInForce.GTC
+            }).Status);
+            fixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", connection.Id) == null && Math.Round(usd.TotalBalance, 6) == 999.995, "the close at the bid");
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }
