@@ -1,9 +1,11 @@
 // Stands in for: the BitMEX exchange (realtime WebSocket and the order REST endpoint) for the 071
 // client's tests. /realtime answers "authKeyExpires" (the signature is checked against the
 // HMAC-SHA256 of "GET/realtime" + expires with the account's secret) and "subscribe"/"unsubscribe",
-// echoing the request so the client can match the reply, and pushes quote tables. POST
-// /api/v1/order checks the api-signature header (HMAC-SHA256 of verb + path + expires + body) and
-// answers with the order built from the posted form.
+// echoing the request so the client can match the reply, and pushes quote tables (a new subscriber
+// first gets the held quote as a partial). POST /api/v1/order checks the api-signature header
+// (HMAC-SHA256 of verb + path + expires + body) and answers with the order built from the posted
+// form; a market order, or a limit order crossing the held quote, is filled at its ask (buy) or bid
+// (sell). Mended: a new subscriber got no quote until the next one, a marketable order stayed New.
 using System.Net;
 using System.Text.Json.Nodes;
 
@@ -17,6 +19,7 @@ public class BitmexServer : LocalServer
     private readonly string apiKey;
     private readonly string apiSecret;
     private int orderCounter;
+    private readonly Dictionary<string, JsonObject> quotes = new();
 
     public BitmexServer(string apiKey, string apiSecret)
     {
@@ -31,20 +34,18 @@ public class BitmexServer : LocalServer
     public int PublishQuote(string symbol, double bidPrice, double bidSize, double askPrice, double askSize)
     {
         var topic = "quote:" + symbol;
-        var text = new JsonObject
+        var quote = new JsonObject
         {
-            ["table"] = "quote",
-            ["action"] = "insert",
-            ["data"] = new JsonArray(new JsonObject
-            {
-                ["timestamp"] = DateTime.UtcNow.ToString("o"),
-                ["symbol"] = symbol,
-                ["bidPrice"] = bidPrice,
-                ["bidSize"] = bidSize,
-                ["askPrice"] = askPrice,
-                ["askSize"] = askSize
-            })
-        }.ToJsonString();
+            ["timestamp"] = DateTime.UtcNow.ToString("o"),
+            ["symbol"] = symbol,
+            ["bidPrice"] = bidPrice,
+            ["bidSize"] = bidSize,
+            ["askPrice"] = askPrice,
+            ["askSize"] = askSize
+        };
+        lock (quotes)
+            quotes[symbol] = quote;
+        var text = new JsonObject { ["table"] = "quote", ["action"] = "insert", ["data"] = new JsonArray(quote.DeepClone()) }.ToJsonString();
 
         var targets = Sessions.Where(s => Subscriptions(s).Contains(topic)).ToArray();
         foreach (var session in targets)
@@ -96,6 +97,9 @@ public class BitmexServer : LocalServer
                     }
 
                     session.Send(new JsonObject { ["success"] = true, [op] = topic, ["request"] = request.DeepClone() }.ToJsonString());
+                    lock (quotes)
+                        if (op == "subscribe" && topic.StartsWith("quote:") && quotes.TryGetValue(topic[6..], out var quote))
+                            session.Send(new JsonObject { ["table"] = "quote", ["action"] = "partial", ["data"] = new JsonArray(quote.DeepClone()) }.ToJsonString());
                 }
                 break;
         }
@@ -132,6 +136,20 @@ public class BitmexServer : LocalServer
         };
         if (form.TryGetValue("price", out var price))
             order["price"] = double.Parse(price, System.Globalization.CultureInfo.InvariantCulture);
+        lock (quotes)
+        {
+            if (quotes.TryGetValue((string)order["symbol"] ?? "", out var quote))
+            {
+                var best = (double)quote[(string)order["side"] == "Buy" ? "askPrice" : "bidPrice"];
+                if ((string)order["ordType"] == "Market" || (string)order["ordType"] == "Limit" && ((string)order["side"] == "Buy" ? (double?)order["price"] >= best : (double?)order["price"] <= best))
+                {
+                    order["ordStatus"] = "Filled";
+                    order["leavesQty"] = 0;
+                    order["cumQty"] = qty;
+                    order["avgPx"] = best;
+                }
+            }
+        }
 
         return new HttpResponseData(200, order.ToJsonString());
     }

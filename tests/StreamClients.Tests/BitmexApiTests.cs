@@ -32,8 +32,11 @@ public class BitmexApiTests
         using var server = new BitmexServer(API_KEY, SECRET);
         var client = Client(server);
         var forged = Client(server, secret: "other-secret");
+        var late = Client(server);
         var messages = new ConcurrentQueue<BitmexDataMessage>();
+        var lateMessages = new ConcurrentQueue<BitmexDataMessage>();
         client.NewDataMessage += (_, e) => messages.Enqueue(e.DataMessage);
+        late.NewDataMessage += (_, e) => lateMessages.Enqueue(e.DataMessage);
         try
         {
             client.Connect();
@@ -54,6 +57,12 @@ public class BitmexApiTests
             var quote = Assert.Single(Assert.IsType<BitmexDataMessage<BitmexQuote>>(messages.Single()).Data);
             Assert.Equal(("XBTUSD", 42000.5, 42001.0), (quote.Symbol, quote.BidPrice, quote.AskPrice));
 
+            // a later subscriber gets the current quote at once
+            late.Connect();
+            Assert.True(late.SubscribeTopic(CancellationToken.None, topic).Success);
+            Assert.True(Wait.Until(() => !lateMessages.IsEmpty));
+            Assert.Equal(42001.0, Assert.Single(Assert.IsType<BitmexDataMessage<BitmexQuote>>(lateMessages.Single()).Data).AskPrice);
+
             // A signature made with another secret is refused, and the refusal is matched too.
             forged.Connect();
             var refused = forged.Authorize(CancellationToken.None);
@@ -64,6 +73,7 @@ public class BitmexApiTests
         {
             client.Disconnect();
             forged.Disconnect();
+            late.Disconnect();
         }
     }
 
@@ -92,5 +102,15 @@ public class BitmexApiTests
         var refused = Place(Client(server, secret: "other-secret"));
         Assert.Null(refused.Result);
         Assert.Equal("Signature not valid.", refused.Error);
+
+        // a market buy fills at once at the quote's offer
+        server.PublishQuote("XBTUSD", 42000.5, 10, 42001, 20);
+        var market = BitmexRequest.CreatePlaceOrder();
+        market.Symbol = "XBTUSD";
+        market.Side = BitmexSide.Buy;
+        market.OrderType = BitmexOrderType.Market;
+        market.OrderQuantity = 100;
+        var filled = Client(server).PlaceOrder(market, CancellationToken.None).Result;
+        Assert.Equal((BitmexOrderStatus.Filled, 0.0, 42001.0), (filled.Status.Value, filled.LeavesQuantity.Value, filled.FillPrice.Value));
     }
 }
