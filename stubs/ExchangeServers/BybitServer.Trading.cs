@@ -4,7 +4,9 @@
 // published to it). Streams: /v5/private (auth with the key's HMAC of "GET/realtime"+expires, then order, execution
 // and wallet pushes) and /v5/trade (auth, then order.create / order.cancel). Orders are checked against the
 // instrument and the wallet (a buy locks price x quantity of the quote coin, a sell the quantity of the base coin);
-// a market order fills at the last published trade price. A linear contract's fill changes its position (one-way:
+// a market order, or a limit order crossing the published one-level book, fills at once at its best offer (buy) or bid
+// (sell), at the last published trade price where no book was published (mended: it took the last trade, a crossing
+// limit order rested). A linear contract's fill changes its position (one-way:
 // size and average price, pushed on the position topic); its order needs the margin (price x quantity / leverage)
 // free in the settle coin. A fill is pushed on the execution topic with its taker fee (the fee-rate route's rate, in the
 // coin it brings in: the base coin of a spot buy, else the quote or settle coin); the fill's wallet takes the fee and is
@@ -25,6 +27,7 @@ public partial class BybitServer
     private readonly Dictionary<string, double> balances = new() { ["USDT"] = 1500.5 };
     private readonly Dictionary<string, JsonObject> openOrders = new();
     private readonly Dictionary<string, double> lastPrices = new();
+    private readonly Dictionary<string, (double Bid, double Ask)> books = new();
     private readonly Dictionary<string, JsonObject> positions = new();
     private readonly List<JsonObject> recentTrades = new();
     private long nextOrderId = 1000;
@@ -283,14 +286,18 @@ public partial class BybitServer
         lock (accountLock)
         {
             double price;
+            var booked = books.TryGetValue(symbol, out var book);
             if (type == "Limit")
             {
                 price = Parse(request["price"]);
                 if (double.IsNaN(price) || price <= 0)
                     return TradeReply(reqId, op, 10001, "params error: price invalid", null);
             }
+            else if (booked)
+                price = side == "Buy" ? book.Ask : book.Bid;
             else if (!lastPrices.TryGetValue(symbol, out price))
                 return TradeReply(reqId, op, 170135, "No last price to fill the market order at.", null);
+            bool marketable = type == "Market" || booked && (side == "Buy" ? price >= book.Ask : price <= book.Bid);
 
             // a spot market buy is sized in the quote coin, everything else in the base coin
             bool linear = category == "linear";
@@ -327,7 +334,9 @@ public partial class BybitServer
                 ["updatedTime"] = now.ToString()
             };
 
-            if (type == "Market" && linear)
+            if (marketable && booked)
+                price = side == "Buy" ? book.Ask : book.Bid;
+            if (marketable && linear)
             {
                 position = Fill(symbol, side == "Buy" ? baseQty : -baseQty, price, now, out realised);
                 order["orderStatus"] = "Filled";
@@ -336,7 +345,7 @@ public partial class BybitServer
                 order["cumExecQty"] = Num(baseQty);
                 order["cumExecValue"] = Num(baseQty * price);
             }
-            else if (type == "Market")
+            else if (marketable)
             {
                 balances[baseCoin] = balances.GetValueOrDefault(baseCoin) + (side == "Buy" ? baseQty : -baseQty);
                 balances[quoteCoin] = balances.GetValueOrDefault(quoteCoin) + (side == "Buy" ? -baseQty * price : baseQty * price);
@@ -349,7 +358,7 @@ public partial class BybitServer
             else
                 openOrders[(string)order["orderId"]] = order;
 
-            if (type == "Market")
+            if (marketable)
             {
                 var feeCoin = !linear && side == "Buy" ? baseCoin : linear ? settleCoin : quoteCoin;
                 var fee = (feeCoin == baseCoin ? baseQty : baseQty * price) * TakerFeeRate;
@@ -357,7 +366,7 @@ public partial class BybitServer
                 execution = new JsonObject
                 {
                     ["category"] = category, ["symbol"] = symbol, ["orderId"] = (string)order["orderId"], ["orderLinkId"] = (string)order["orderLinkId"],
-                    ["side"] = side, ["orderType"] = type, ["orderPrice"] = "0", ["orderQty"] = Num(qty), ["leavesQty"] = "0",
+                    ["side"] = side, ["orderType"] = type, ["orderPrice"] = (string)order["price"], ["orderQty"] = Num(qty), ["leavesQty"] = "0",
                     ["execId"] = Guid.NewGuid().ToString(), ["execType"] = TradeExecType, ["execPrice"] = Num(price), ["execQty"] = Num(baseQty),
                     ["execValue"] = Num(baseQty * price), ["execFee"] = Num(fee), ["feeRate"] = Num(TakerFeeRate), ["isMaker"] = false,
                     ["execTime"] = now.ToString()

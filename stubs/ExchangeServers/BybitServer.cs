@@ -69,11 +69,13 @@ public partial class BybitServer : LocalServer
         Sessions.Where(s => Subscriptions(s).Contains(topic)).ToArray();
 
     /// <summary>
-    /// Pushes a one-level order book snapshot to every stream subscribed to orderbook.1.{symbol}.
+    /// Holds a one-level order book (orders fill against it) and pushes its snapshot to every stream subscribed to orderbook.1.{symbol}.
     /// </summary>
     public int PublishOrderBook1(string symbol, double bid, double bidSize, double ask, double askSize)
     {
         var topic = "orderbook.1." + symbol;
+        lock (accountLock)
+            books[symbol] = (bid, ask);
         var text = new JsonObject
         {
             ["topic"] = topic,

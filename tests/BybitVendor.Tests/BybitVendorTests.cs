@@ -159,8 +159,9 @@ public sealed class BybitVendorTests
         Assert.Equal(TradingOperationStatus.NotAllowed, check.Status);
     }
 
-    // job: a fill gives the platform its trade, with its fee (the exchange's taker rate, 0.001 of the fill's value). On a
-    // server and account of its own (the fill changes the wallet other tests read).
+    // job: a fill gives the platform its trade, with its fee (the exchange's taker rate, 0.001 of the fill's value); orders
+    // that meet the published book fill there at once (a market sell at the bid, not the last trade; a limit buy above the
+    // offer at the offer). On a server and account of its own (the fill changes the wallet other tests read).
     [Fact]
     public void SpotMarketSell_GivesATradeWithItsFee()
     {
@@ -176,6 +177,7 @@ public sealed class BybitVendorTests
             var symbol = connection.BusinessObjects.GetSymbol("ETHUSDT_SPOT");
             Assert.True(SpinWait.SpinUntil(() => server.SubscribersOf("execution").Length > 0, 60000));
             server.PublishTrade("ETHUSDT", 2000, 1, "Buy");
+            server.PublishOrderBook1("ETHUSDT", 1990, 5, 2010, 5);
 
             var market = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
             var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
@@ -186,8 +188,18 @@ public sealed class BybitVendorTests
             Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
             Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), 60000), "no trade");
             var trade = connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
-            Assert.Equal((Side.Sell, 2000d, 0.5, "USDT"), (trade.Side, trade.Price, trade.Quantity, trade.Fee.AssetID));
-            Assert.Equal(1, trade.Fee.Value, 9);
+            Assert.Equal((Side.Sell, 1990d, 0.5, "USDT"), (trade.Side, trade.Price, trade.Quantity, trade.Fee.AssetID));
+            Assert.Equal(0.995, trade.Fee.Value, 9);
+
+            var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit).Id;
+            var crossing = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = limit, Price = 2100, Quantity = 0.2,
+                TimeInForce = TimeInForce.GTC
+            });
+            Assert.True(crossing.Status == TradingOperationResultStatus.Success, crossing.Message);
+            Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == crossing.OrderId), 60000), "no trade of the limit order");
+            Assert.Equal((Side.Buy, 2010d, 0.2), connection.BusinessObjects.Trades.Where(t => t.OrderId == crossing.OrderId).Select(t => (t.Side, t.Price, t.Quantity)).Single());
         }
         finally
         {
