@@ -9,8 +9,8 @@
 // although a quote was published, a crossing limit order rested), moves the position, books the P/L it realizes into the settling
 // asset's balance and is kept as a fill (/fills lists them by time); a working limit order holds its margin. The stream
 // answers ping, subscribe and unsubscribe (channels with symbols), and auth (the HMAC of "GET" + timestamp + "/live");
-// it pushes what the tests publish (trades, quotes) and the account's order, position and margin (balance) changes to
-// the signed-in streams.
+// it pushes what the tests publish (trades, quotes; a new l1 subscriber gets the held quote at once, mended: it got none
+// until the next) and the account's order, position and margin (balance) changes to the signed-in streams.
 using System.Globalization;
 using System.Text.Json.Nodes;
 
@@ -31,7 +31,7 @@ public class DeltaServer : LocalServer
     private readonly Dictionary<long, JsonObject> orders = new();
     private readonly Dictionary<long, (double Size, double EntryPrice)> positions = new();
     private readonly List<(long Micros, JsonObject Fill)> fills = new();
-    private readonly Dictionary<string, (double Bid, double Ask)> quotes = new();
+    private readonly Dictionary<string, (double Bid, double Ask, JsonObject Message)> quotes = new();
     private long nextOrderId = 1000;
 
     public DeltaServer(string apiKey, string secretKey, long userId = 77)
@@ -98,19 +98,21 @@ public class DeltaServer : LocalServer
         Publish("all_trades", symbol, TradeJson(symbol, micros, price, size, buyerTaker));
     }
 
-    /// <summary>Holds the best bid and ask (orders fill against them) and pushes them to the streams subscribed to the symbol's l1 order book.</summary>
+    /// <summary>Holds the best bid and ask (orders fill against them; a new subscriber gets them) and pushes them to the
+    /// streams subscribed to the symbol's l1 order book.</summary>
     public void PublishQuote(string symbol, double bid, double bidSize, double ask, double askSize)
     {
-        lock (locker)
-            quotes[symbol] = (bid, ask);
-        Publish("l1_orderbook", symbol, new JsonObject
+        var message = new JsonObject
         {
             ["best_bid"] = Num(bid),
             ["bid_qty"] = Num(bidSize),
             ["best_ask"] = Num(ask),
             ["ask_qty"] = Num(askSize),
             ["timestamp"] = NowMicros()
-        });
+        };
+        Publish("l1_orderbook", symbol, message);
+        lock (locker)
+            quotes[symbol] = (bid, ask, message);
     }
 
     /// <summary>Open streams subscribed to the channel for the symbol.</summary>
@@ -190,6 +192,7 @@ public class DeltaServer : LocalServer
             case "unsubscribe":
                 var subscribe = (string)message["type"] == "subscribe";
                 var names = new JsonArray();
+                var held = new List<string>();
                 lock (Subscriptions(session))
                 {
                     foreach (var channel in message["payload"]!["channels"]!.AsArray())
@@ -202,10 +205,14 @@ public class DeltaServer : LocalServer
                                 Subscriptions(session).Add(name + "|" + (string)symbol);
                             else
                                 Subscriptions(session).Remove(name + "|" + (string)symbol);
+                            lock (locker)
+                                if (subscribe && name == "l1_orderbook" && quotes.TryGetValue((string)symbol, out var quote))
+                                    held.Add(quote.Message.ToJsonString());
                         }
                     }
                 }
                 session.Send(new JsonObject { ["type"] = "subscriptions", ["channels"] = names }.ToJsonString());
+                held.ForEach(session.Send);
                 break;
         }
     }

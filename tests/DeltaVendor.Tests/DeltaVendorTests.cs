@@ -73,6 +73,26 @@ public sealed class DeltaVendorTests
         }
     }
 
+    // job: a symbol subscribed after its quote was published gets the current quote at once
+    [Fact]
+    public void LaterSubscriberGetsTheCurrentQuote()
+    {
+        var spot = fixture.Connection.BusinessObjects.GetSymbol("30");
+        fixture.Server.PublishQuote("BTC_USD", 100.5, 1, 101, 2);
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        spot.NewQuote += onQuote;
+        try
+        {
+            fixture.WaitFor(() => quote != null, "the current quote");
+            Assert.Equal((100.5, 101d), (quote.Bid, quote.Ask));
+        }
+        finally
+        {
+            spot.NewQuote -= onQuote;
+        }
+    }
+
     [Fact]
     public void LoadsMinuteBarsAggregatedFromTheExchangesTrades()
     {
