@@ -27,7 +27,7 @@ public partial class BybitServer
     private readonly Dictionary<string, double> balances = new() { ["USDT"] = 1500.5 };
     private readonly Dictionary<string, JsonObject> openOrders = new();
     private readonly Dictionary<string, double> lastPrices = new();
-    private readonly Dictionary<string, (double Bid, double Ask)> books = new();
+    private readonly Dictionary<string, (double Bid, double Ask, string Snapshot)> books = new();
     private readonly Dictionary<string, JsonObject> positions = new();
     private readonly List<JsonObject> recentTrades = new();
     private long nextOrderId = 1000;

@@ -3,7 +3,8 @@
 // /v5/market/kline (candles computed from the requested range and interval), the signed
 // /v5/account/wallet-balance (the X-BAPI-SIGN header is checked against the HMAC-SHA256 of
 // timestamp + api key + recv window + query with the account's secret), and the public streams
-// /v5/public/{category}: subscribe/unsubscribe/ping operations and order-book pushes. BybitServer.Trading.cs adds the
+// /v5/public/{category}: subscribe/unsubscribe/ping operations and order-book pushes (a new subscriber gets the held
+// book at once; mended: it got none until the next). BybitServer.Trading.cs adds the
 // account: key information, fee rates, tickers, open orders, and the private and trade streams.
 using System.Globalization;
 using System.Text.Json.Nodes;
@@ -69,13 +70,11 @@ public partial class BybitServer : LocalServer
         Sessions.Where(s => Subscriptions(s).Contains(topic)).ToArray();
 
     /// <summary>
-    /// Holds a one-level order book (orders fill against it) and pushes its snapshot to every stream subscribed to orderbook.1.{symbol}.
+    /// Holds a one-level order book (orders fill against it; a new subscriber gets it) and pushes its snapshot to every stream subscribed to orderbook.1.{symbol}.
     /// </summary>
     public int PublishOrderBook1(string symbol, double bid, double bidSize, double ask, double askSize)
     {
         var topic = "orderbook.1." + symbol;
-        lock (accountLock)
-            books[symbol] = (bid, ask);
         var text = new JsonObject
         {
             ["topic"] = topic,
@@ -90,6 +89,8 @@ public partial class BybitServer : LocalServer
                 ["seq"] = 1
             }
         }.ToJsonString();
+        lock (accountLock)
+            books[symbol] = (bid, ask, text);
 
         var targets = SubscribersOf(topic);
         foreach (var session in targets)
@@ -166,6 +167,9 @@ public partial class BybitServer : LocalServer
                     }
                 }
                 session.Send(new JsonObject { ["success"] = true, ["ret_msg"] = "", ["conn_id"] = session.GetHashCode().ToString(), ["op"] = op }.ToJsonString());
+                lock (accountLock)
+                    foreach (var topic in args.Where(t => op == "subscribe" && t.StartsWith("orderbook.1.") && books.ContainsKey(t[12..])))
+                        session.Send(books[topic[12..]].Snapshot);
                 break;
         }
     }

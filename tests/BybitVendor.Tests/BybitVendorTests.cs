@@ -78,6 +78,26 @@ public sealed class BybitVendorTests
         }
     }
 
+    // job: a symbol subscribed after its book was published gets the current quote at once
+    [Fact]
+    public void LaterSubscriber_GetsTheCurrentQuote()
+    {
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("ETHUSDT_SPOT");
+        fixture.Server.PublishOrderBook1("ETHUSDT", 1990, 2, 2010, 3);
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        symbol.NewQuote += onQuote;
+        try
+        {
+            Assert.True(SpinWait.SpinUntil(() => quote != null, 60000), "no quote");
+            Assert.Equal((1990d, 2d, 2010d, 3d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
+        }
+    }
+
     [Fact]
     public void LoadsMinuteBars()
     {
