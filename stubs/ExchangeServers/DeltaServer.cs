@@ -7,7 +7,8 @@
 // market order, or a limit order that crosses the published quote, fills at once at the quote's best offer (a buy) or
 // bid (a sell), where none was published at the symbol's last trade price (mended: a market order took the last trade
 // although a quote was published, a crossing limit order rested), moves the position, books the P/L it realizes into the settling
-// asset's balance and is kept as a fill (/fills lists them by time); a working limit order holds its margin. The stream
+// asset's balance and is kept as a fill (/fills lists them by time); a working limit order and an open position hold
+// their margin (mended: a position held none). The stream
 // answers ping, subscribe and unsubscribe (channels with symbols), and auth (the HMAC of "GET" + timestamp + "/live");
 // it pushes what the tests publish (trades, quotes; a new l1 subscriber gets the held quote at once, mended: it got none
 // until the next) and the account's order, position and margin (balance) changes to the signed-in streams.
@@ -278,20 +279,21 @@ public class DeltaServer : LocalServer
             return new JsonArray(balances.Keys.Select(a => (JsonNode)BalanceJson(a)).ToArray());
     }
 
-    /// <summary>The asset's balance, what its working limit orders hold and what stays available.</summary>
+    /// <summary>The asset's balance, what its working limit orders and open positions hold and what stays available.</summary>
     private JsonObject BalanceJson(long assetId)
     {
         var balance = balances.GetValueOrDefault(assetId);
         var orderMargin = orders.Values.Where(o => (string)o["state"] == "open" && SettlingAsset(Long(o["product_id"])) == assetId)
             .Sum(o => Dbl(o["unfilled_size"]) * Dbl(o["limit_price"]) * ContractValue(Long(o["product_id"])));
+        var positionMargin = positions.Where(p => SettlingAsset(p.Key) == assetId).Sum(p => Math.Abs(p.Value.Size) * p.Value.EntryPrice * ContractValue(p.Key));
         return new JsonObject
         {
             ["asset_id"] = assetId,
             ["asset_symbol"] = (string)assets[assetId]["symbol"],
             ["balance"] = Num(balance),
             ["order_margin"] = Num(orderMargin),
-            ["position_margin"] = Num(0),
-            ["available_balance"] = Num(balance - orderMargin),
+            ["position_margin"] = Num(positionMargin),
+            ["available_balance"] = Num(balance - orderMargin - positionMargin),
             ["user_id"] = UserId
         };
     }

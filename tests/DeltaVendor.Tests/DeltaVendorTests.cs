@@ -184,8 +184,8 @@ public sealed class DeltaVendorTests
     }
 
     // job: orders that meet the exchange's best bid/offer fill there at once: a market buy takes the offer (105, not the
-    // last trade 103), a limit sell below the bid (100 < 104) fills at the bid and closes the position, realizing
-    // 5 x 0.001 x (104 - 105) USD. On a server and account of their own.
+    // last trade 103) and the position holds its margin, a limit sell below the bid (100 < 104) fills at the bid and
+    // closes the position, realizing 5 x 0.001 x (104 - 105) USD and freeing the margin. On a server and account of their own.
     [Fact]
     public void MarketAndCrossingLimitOrders_FillAtTheBestBidOrOffer()
     {
@@ -207,12 +207,14 @@ public sealed class DeltaVendorTests
             Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = btc, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5 }).Status);
             fixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", connection.Id) != null, "the position");
             Assert.Equal(105d, Core.Instance.GetPositionById("BTCUSD", connection.Id).OpenPrice);
+            // the open position holds its margin (5 contracts of 0.001 BTC at 105 USD)
+            fixture.WaitFor(() => Math.Round(usd.ReservedBalance, 6) == 0.525, "the position's margin");
 
             Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
             {
                 Symbol = btc, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 100, Quantity = 5, TimeInForce = TimeInForce.GTC
             }).Status);
-            fixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", connection.Id) == null && Math.Round(usd.TotalBalance, 6) == 999.995, "the close at the bid");
+            fixture.WaitFor(() => Core.Instance.GetPositionById("BTCUSD", connection.Id) == null && Math.Round(usd.TotalBalance, 6) == 999.995 && usd.ReservedBalance == 0, "the close at the bid");
         }
         finally
         {
