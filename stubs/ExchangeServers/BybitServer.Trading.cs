@@ -4,11 +4,14 @@
 // published to it). Streams: /v5/private (auth with the key's HMAC of "GET/realtime"+expires, then order, execution
 // and wallet pushes) and /v5/trade (auth, then order.create / order.cancel). Orders are checked against the
 // instrument and the wallet (a buy locks price x quantity of the quote coin, a sell the quantity of the base coin);
-// a market order fills at the last published trade price. A linear contract's fill changes its position (one-way:
+// a market order, or a limit order crossing the published one-level book, fills at once at its best offer (buy) or bid
+// (sell), at the last published trade price where no book was published (mended: it took the last trade, a crossing
+// limit order rested). A linear contract's fill changes its position (one-way:
 // size and average price, pushed on the position topic); its order needs the margin (price x quantity / leverage)
 // free in the settle coin. A fill is pushed on the execution topic with its taker fee (the fee-rate route's rate, in the
-// coin it brings in: the base coin of a spot buy, else the quote or settle coin); a spot fill's wallet takes the fee (a
-// linear fill's wallet is not booked here, its fee nor its PnL).
+// coin it brings in: the base coin of a spot buy, else the quote or settle coin); the fill's wallet takes the fee and is
+// pushed. Mended: a linear fill's settle coin now pays its fee, takes the P/L a close realises and locks the position's
+// margin (price x size / leverage).
 using System.Globalization;
 using System.Text.Json.Nodes;
 
@@ -24,6 +27,7 @@ public partial class BybitServer
     private readonly Dictionary<string, double> balances = new() { ["USDT"] = 1500.5 };
     private readonly Dictionary<string, JsonObject> openOrders = new();
     private readonly Dictionary<string, double> lastPrices = new();
+    private readonly Dictionary<string, (double Bid, double Ask, string Snapshot)> books = new();
     private readonly Dictionary<string, JsonObject> positions = new();
     private readonly List<JsonObject> recentTrades = new();
     private long nextOrderId = 1000;
@@ -177,7 +181,7 @@ public partial class BybitServer
                     // a contract without a position is listed flat (size 0) with its leverage, as the exchange lists it
                     if (q["category"] == "linear")
                         foreach (var instrument in Instruments("linear").Where(i => !positions.ContainsKey((string)i["symbol"])))
-                            list.Add(Fill((string)instrument["symbol"], 0, 0, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()));
+                            list.Add(Fill((string)instrument["symbol"], 0, 0, DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), out _));
                 }
                 return Ok(new JsonObject { ["category"] = q["category"], ["list"] = list, ["nextPageCursor"] = "" });
             }
@@ -278,17 +282,22 @@ public partial class BybitServer
         string baseCoin = (string)instrument["baseCoin"], quoteCoin = (string)instrument["quoteCoin"];
         var now = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds();
         JsonObject order, position = null, execution = null;
+        double realised = 0;
         lock (accountLock)
         {
             double price;
+            var booked = books.TryGetValue(symbol, out var book);
             if (type == "Limit")
             {
                 price = Parse(request["price"]);
                 if (double.IsNaN(price) || price <= 0)
                     return TradeReply(reqId, op, 10001, "params error: price invalid", null);
             }
+            else if (booked)
+                price = side == "Buy" ? book.Ask : book.Bid;
             else if (!lastPrices.TryGetValue(symbol, out price))
                 return TradeReply(reqId, op, 170135, "No last price to fill the market order at.", null);
+            bool marketable = type == "Market" || booked && (side == "Buy" ? price >= book.Ask : price <= book.Bid);
 
             // a spot market buy is sized in the quote coin, everything else in the base coin
             bool linear = category == "linear";
@@ -325,16 +334,18 @@ public partial class BybitServer
                 ["updatedTime"] = now.ToString()
             };
 
-            if (type == "Market" && linear)
+            if (marketable && booked)
+                price = side == "Buy" ? book.Ask : book.Bid;
+            if (marketable && linear)
             {
-                position = Fill(symbol, side == "Buy" ? baseQty : -baseQty, price, now);
+                position = Fill(symbol, side == "Buy" ? baseQty : -baseQty, price, now, out realised);
                 order["orderStatus"] = "Filled";
                 order["avgPrice"] = Num(price);
                 order["leavesQty"] = "0";
                 order["cumExecQty"] = Num(baseQty);
                 order["cumExecValue"] = Num(baseQty * price);
             }
-            else if (type == "Market")
+            else if (marketable)
             {
                 balances[baseCoin] = balances.GetValueOrDefault(baseCoin) + (side == "Buy" ? baseQty : -baseQty);
                 balances[quoteCoin] = balances.GetValueOrDefault(quoteCoin) + (side == "Buy" ? -baseQty * price : baseQty * price);
@@ -347,16 +358,15 @@ public partial class BybitServer
             else
                 openOrders[(string)order["orderId"]] = order;
 
-            if (type == "Market")
+            if (marketable)
             {
                 var feeCoin = !linear && side == "Buy" ? baseCoin : linear ? settleCoin : quoteCoin;
                 var fee = (feeCoin == baseCoin ? baseQty : baseQty * price) * TakerFeeRate;
-                if (!linear)
-                    balances[feeCoin] = balances.GetValueOrDefault(feeCoin) - fee;
+                balances[feeCoin] = balances.GetValueOrDefault(feeCoin) - fee + realised;
                 execution = new JsonObject
                 {
                     ["category"] = category, ["symbol"] = symbol, ["orderId"] = (string)order["orderId"], ["orderLinkId"] = (string)order["orderLinkId"],
-                    ["side"] = side, ["orderType"] = type, ["orderPrice"] = "0", ["orderQty"] = Num(qty), ["leavesQty"] = "0",
+                    ["side"] = side, ["orderType"] = type, ["orderPrice"] = (string)order["price"], ["orderQty"] = Num(qty), ["leavesQty"] = "0",
                     ["execId"] = Guid.NewGuid().ToString(), ["execType"] = TradeExecType, ["execPrice"] = Num(price), ["execQty"] = Num(baseQty),
                     ["execValue"] = Num(baseQty * price), ["execFee"] = Num(fee), ["feeRate"] = Num(TakerFeeRate), ["isMaker"] = false,
                     ["execTime"] = now.ToString()
@@ -369,7 +379,7 @@ public partial class BybitServer
             PushPrivate("execution", execution);
         if (position != null)
             PushPrivate("position", position);
-        else if ((string)order["orderStatus"] == "Filled")
+        if ((string)order["orderStatus"] == "Filled")
             PushPrivate("wallet", WalletBalance("UNIFIED")["list"]![0]!.AsObject());
         return TradeReply(reqId, op, 0, "OK", new JsonObject { ["orderId"] = (string)order["orderId"], ["orderLinkId"] = (string)order["orderLinkId"] });
     }
@@ -394,9 +404,9 @@ public partial class BybitServer
 
     /// <summary>
     /// A fill of a linear contract in one-way mode: the signed quantity joins the position (the average price follows
-    /// the quantity that adds to it; a position that flips side opens at the fill price).
+    /// the quantity that adds to it; a position that flips side opens at the fill price); the part it closes realises its P/L.
     /// </summary>
-    private JsonObject Fill(string symbol, double signedQty, double price, long now)
+    private JsonObject Fill(string symbol, double signedQty, double price, long now, out double realised)
     {
         double size = 0, average = 0;
         if (positions.TryGetValue(symbol, out var old))
@@ -406,6 +416,7 @@ public partial class BybitServer
         }
 
         double newSize = size + signedQty;
+        realised = Math.Sign(signedQty) == -Math.Sign(size) ? Math.Min(Math.Abs(size), Math.Abs(signedQty)) * Math.Sign(size) * (price - average) : 0;
         if (Math.Sign(newSize) != Math.Sign(size))
             average = newSize == 0 ? 0 : price;
         else if (Math.Abs(newSize) > Math.Abs(size))
@@ -432,7 +443,7 @@ public partial class BybitServer
     }
 
     /// <summary>What open orders lock of a coin: the quote coin of buys (price x leaves), the base coin of sells; the
-    /// settle coin of linear orders (their margin).</summary>
+    /// settle coin of linear orders and positions (their margin).</summary>
     private double Locked(string coin)
     {
         double locked = 0;
@@ -453,6 +464,9 @@ public partial class BybitServer
             else if ((string)order["side"] == "Sell" && (string)instrument["baseCoin"] == coin)
                 locked += leaves;
         }
+        foreach (var position in positions.Values)
+            if ((string)Instruments("linear").FirstOrDefault(i => (string)i["symbol"] == (string)position["symbol"])?["settleCoin"] == coin)
+                locked += Parse(position["size"]) * Parse(position["avgPrice"]) / Leverage;
         return locked;
     }
 

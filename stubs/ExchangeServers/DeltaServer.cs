@@ -4,11 +4,14 @@
 // added to it (candles are aggregated from the held trades per the requested resolution). Private requests need the
 // api-key, timestamp and signature headers: the signature is the HMAC-SHA256 (hex) with the account's secret of
 // method + timestamp + path + ("?" + query for GET, the JSON body otherwise). Orders are kept and worked here: a
-// market order fills at the symbol's last trade price, moves the position, books the P/L it realizes into the settling
-// asset's balance and is kept as a fill (/fills lists them by time); a working limit order holds its margin. The stream
+// market order, or a limit order that crosses the published quote, fills at once at the quote's best offer (a buy) or
+// bid (a sell), where none was published at the symbol's last trade price (mended: a market order took the last trade
+// although a quote was published, a crossing limit order rested), moves the position, books the P/L it realizes into the settling
+// asset's balance and is kept as a fill (/fills lists them by time); a working limit order and an open position hold
+// their margin (mended: a position held none). The stream
 // answers ping, subscribe and unsubscribe (channels with symbols), and auth (the HMAC of "GET" + timestamp + "/live");
-// it pushes what the tests publish (trades, quotes) and the account's order, position and margin (balance) changes to
-// the signed-in streams.
+// it pushes what the tests publish (trades, quotes; a new l1 subscriber gets the held quote at once, mended: it got none
+// until the next) and the account's order, position and margin (balance) changes to the signed-in streams.
 using System.Globalization;
 using System.Text.Json.Nodes;
 
@@ -29,6 +32,7 @@ public class DeltaServer : LocalServer
     private readonly Dictionary<long, JsonObject> orders = new();
     private readonly Dictionary<long, (double Size, double EntryPrice)> positions = new();
     private readonly List<(long Micros, JsonObject Fill)> fills = new();
+    private readonly Dictionary<string, (double Bid, double Ask, JsonObject Message)> quotes = new();
     private long nextOrderId = 1000;
 
     public DeltaServer(string apiKey, string secretKey, long userId = 77)
@@ -95,16 +99,22 @@ public class DeltaServer : LocalServer
         Publish("all_trades", symbol, TradeJson(symbol, micros, price, size, buyerTaker));
     }
 
-    /// <summary>Pushes the best bid and ask to the streams subscribed to the symbol's l1 order book.</summary>
+    /// <summary>Holds the best bid and ask (orders fill against them; a new subscriber gets them) and pushes them to the
+    /// streams subscribed to the symbol's l1 order book.</summary>
     public void PublishQuote(string symbol, double bid, double bidSize, double ask, double askSize)
-        => Publish("l1_orderbook", symbol, new JsonObject
+    {
+        var message = new JsonObject
         {
             ["best_bid"] = Num(bid),
             ["bid_qty"] = Num(bidSize),
             ["best_ask"] = Num(ask),
             ["ask_qty"] = Num(askSize),
             ["timestamp"] = NowMicros()
-        });
+        };
+        Publish("l1_orderbook", symbol, message);
+        lock (locker)
+            quotes[symbol] = (bid, ask, message);
+    }
 
     /// <summary>Open streams subscribed to the channel for the symbol.</summary>
     public int SubscribersOf(string channel, string symbol)
@@ -183,6 +193,7 @@ public class DeltaServer : LocalServer
             case "unsubscribe":
                 var subscribe = (string)message["type"] == "subscribe";
                 var names = new JsonArray();
+                var held = new List<string>();
                 lock (Subscriptions(session))
                 {
                     foreach (var channel in message["payload"]!["channels"]!.AsArray())
@@ -195,10 +206,14 @@ public class DeltaServer : LocalServer
                                 Subscriptions(session).Add(name + "|" + (string)symbol);
                             else
                                 Subscriptions(session).Remove(name + "|" + (string)symbol);
+                            lock (locker)
+                                if (subscribe && name == "l1_orderbook" && quotes.TryGetValue((string)symbol, out var quote))
+                                    held.Add(quote.Message.ToJsonString());
                         }
                     }
                 }
                 session.Send(new JsonObject { ["type"] = "subscriptions", ["channels"] = names }.ToJsonString());
+                held.ForEach(session.Send);
                 break;
         }
     }
@@ -264,20 +279,21 @@ public class DeltaServer : LocalServer
             return new JsonArray(balances.Keys.Select(a => (JsonNode)BalanceJson(a)).ToArray());
     }
 
-    /// <summary>The asset's balance, what its working limit orders hold and what stays available.</summary>
+    /// <summary>The asset's balance, what its working limit orders and open positions hold and what stays available.</summary>
     private JsonObject BalanceJson(long assetId)
     {
         var balance = balances.GetValueOrDefault(assetId);
         var orderMargin = orders.Values.Where(o => (string)o["state"] == "open" && SettlingAsset(Long(o["product_id"])) == assetId)
             .Sum(o => Dbl(o["unfilled_size"]) * Dbl(o["limit_price"]) * ContractValue(Long(o["product_id"])));
+        var positionMargin = positions.Where(p => SettlingAsset(p.Key) == assetId).Sum(p => Math.Abs(p.Value.Size) * p.Value.EntryPrice * ContractValue(p.Key));
         return new JsonObject
         {
             ["asset_id"] = assetId,
             ["asset_symbol"] = (string)assets[assetId]["symbol"],
             ["balance"] = Num(balance),
             ["order_margin"] = Num(orderMargin),
-            ["position_margin"] = Num(0),
-            ["available_balance"] = Num(balance - orderMargin),
+            ["position_margin"] = Num(positionMargin),
+            ["available_balance"] = Num(balance - orderMargin - positionMargin),
             ["user_id"] = UserId
         };
     }
@@ -350,10 +366,13 @@ public class DeltaServer : LocalServer
                 ["created_at"] = now.ToString("O", CultureInfo.InvariantCulture)
             };
 
-            if (type == "market_order" && body["stop_order_type"] == null)
+            var quoted = quotes.TryGetValue(symbol, out var quote);
+            var best = side == "buy" ? quote.Ask : quote.Bid;
+            var crosses = type == "limit_order" && quoted && (side == "buy" ? Dbl(body["limit_price"]) >= best : Dbl(body["limit_price"]) <= best);
+            if ((type == "market_order" || crosses) && body["stop_order_type"] == null)
             {
-                // a market order fills at once at the symbol's last trade price
-                var last = trades.Where(t => t.Symbol == symbol).OrderBy(t => t.Micros).Select(t => (double?)t.Price).LastOrDefault();
+                // a market order (or a limit order crossing the quote) fills at once at the quote's best price, else at the symbol's last trade price
+                var last = quoted ? best : trades.Where(t => t.Symbol == symbol).OrderBy(t => t.Micros).Select(t => (double?)t.Price).LastOrDefault();
                 if (last == null)
                     return Error(400, "no_liquidity");
                 order["unfilled_size"] = 0.0;

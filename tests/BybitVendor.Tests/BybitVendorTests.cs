@@ -78,6 +78,26 @@ public sealed class BybitVendorTests
         }
     }
 
+    // job: a symbol subscribed after its book was published gets the current quote at once
+    [Fact]
+    public void LaterSubscriber_GetsTheCurrentQuote()
+    {
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol("ETHUSDT_SPOT");
+        fixture.Server.PublishOrderBook1("ETHUSDT", 1990, 2, 2010, 3);
+        Quote quote = null;
+        QuoteHandler onQuote = (_, q) => quote = q;
+        symbol.NewQuote += onQuote;
+        try
+        {
+            Assert.True(SpinWait.SpinUntil(() => quote != null, 60000), "no quote");
+            Assert.Equal((1990d, 2d, 2010d, 3d), (quote.Bid, quote.BidSize, quote.Ask, quote.AskSize));
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
+        }
+    }
+
     [Fact]
     public void LoadsMinuteBars()
     {
@@ -159,8 +179,9 @@ public sealed class BybitVendorTests
         Assert.Equal(TradingOperationStatus.NotAllowed, check.Status);
     }
 
-    // job: a fill gives the platform its trade, with its fee (the exchange's taker rate, 0.001 of the fill's value). On a
-    // server and account of its own (the fill changes the wallet other tests read).
+    // job: a fill gives the platform its trade, with its fee (the exchange's taker rate, 0.001 of the fill's value); orders
+    // that meet the published book fill there at once (a market sell at the bid, not the last trade; a limit buy above the
+    // offer at the offer). On a server and account of its own (the fill changes the wallet other tests read).
     [Fact]
     public void SpotMarketSell_GivesATradeWithItsFee()
     {
@@ -176,6 +197,7 @@ public sealed class BybitVendorTests
             var symbol = connection.BusinessObjects.GetSymbol("ETHUSDT_SPOT");
             Assert.True(SpinWait.SpinUntil(() => server.SubscribersOf("execution").Length > 0, 60000));
             server.PublishTrade("ETHUSDT", 2000, 1, "Buy");
+            server.PublishOrderBook1("ETHUSDT", 1990, 5, 2010, 5);
 
             var market = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
             var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
@@ -186,8 +208,18 @@ public sealed class BybitVendorTests
             Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
             Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == placed.OrderId), 60000), "no trade");
             var trade = connection.BusinessObjects.Trades.Single(t => t.OrderId == placed.OrderId);
-            Assert.Equal((Side.Sell, 2000d, 0.5, "USDT"), (trade.Side, trade.Price, trade.Quantity, trade.Fee.AssetID));
-            Assert.Equal(1, trade.Fee.Value, 9);
+            Assert.Equal((Side.Sell, 1990d, 0.5, "USDT"), (trade.Side, trade.Price, trade.Quantity, trade.Fee.AssetID));
+            Assert.Equal(0.995, trade.Fee.Value, 9);
+
+            var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit).Id;
+            var crossing = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = symbol, Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy, OrderTypeId = limit, Price = 2100, Quantity = 0.2,
+                TimeInForce = TimeInForce.GTC
+            });
+            Assert.True(crossing.Status == TradingOperationResultStatus.Success, crossing.Message);
+            Assert.True(SpinWait.SpinUntil(() => connection.BusinessObjects.Trades.Any(t => t.OrderId == crossing.OrderId), 60000), "no trade of the limit order");
+            Assert.Equal((Side.Buy, 2010d, 0.2), connection.BusinessObjects.Trades.Where(t => t.OrderId == crossing.OrderId).Select(t => (t.Side, t.Price, t.Quantity)).Single());
         }
         finally
         {
@@ -195,27 +227,50 @@ public sealed class BybitVendorTests
         }
     }
 
+    // job: a contract's fills book into the settle coin's wallet: the open position's margin (0.02 x 30000 / 10) is
+    // held, each fill's taker fee (0.001 of its value) is paid and the close realises its P/L (0.02 x 1000). On a server
+    // and account of their own (the fills change the wallet other tests read).
     [Fact]
-    public void LinearMarketOrder_OpensPosition_ThenClosed()
+    public void LinearMarketOrder_OpensPosition_ThenClosed_WalletBooksMarginFeesAndPnl()
     {
-        var account = Assert.Single(fixture.Connection.BusinessObjects.Accounts);
-        var contract = fixture.Connection.BusinessObjects.GetSymbol("BTCUSDT_SWAP");
-        Assert.True(SpinWait.SpinUntil(() => fixture.Server.SubscribersOf("position").Length > 0, 60000));
-        Assert.True(SpinWait.SpinUntil(() => fixture.Server.PublishTrade("BTCUSDT", 30000, 1, "Buy") >= 0, 60000));
-
-        // the listed market type's id (the marker of its hidden accessor)
-        var market = contract.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
-        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        using var server = new ExchangeServers.BybitServer(BybitFixture.ApiKey, BybitFixture.Secret);
+        BybitFixture.AddInstruments(server);
+        server.SetBalance("USDT", 1019);
+        var connection = BybitFixture.CreateConnection(server, BybitFixture.ApiKey, BybitFixture.Secret);
+        Assert.True(connection.Connect().Success);
+        try
         {
-            Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = market, Quantity = 0.02, TimeInForce = TimeInForce.IOC
-        });
-        Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
-        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
-        var position = Core.Instance.Positions.Single(p => p.Symbol == contract);
-        Assert.Equal((Side.Buy, 0.02, 30000d), (position.Side, position.Quantity, position.OpenPrice));
+            var account = (CryptoAccount)Assert.Single(connection.BusinessObjects.Accounts);
+            var contract = connection.BusinessObjects.GetSymbol("BTCUSDT_SWAP");
+            Assert.True(SpinWait.SpinUntil(() => server.SubscribersOf("position").Length > 0 && server.SubscribersOf("wallet").Length > 0, 60000));
+            server.PublishTrade("BTCUSDT", 30000, 1, "Buy");
 
-        var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
-        Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
-        Assert.True(SpinWait.SpinUntil(() => !Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
+            // the listed market type's id (the marker of its hidden accessor)
+            var market = contract.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Market).Id;
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = contract, Account = account, Side = Side.Buy, OrderTypeId = market, Quantity = 0.02, TimeInForce = TimeInForce.IOC
+            });
+            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+            Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
+            var position = Core.Instance.Positions.Single(p => p.Symbol == contract);
+            Assert.Equal((Side.Buy, 0.02, 30000d), (position.Side, position.Quantity, position.OpenPrice));
+            Assert.True(SpinWait.SpinUntil(() => account.TryGetAssetBalances("USDT (unified)", out var b) && Math.Round(b.TotalBalance, 6) == 1018.4, 60000),
+                "fee: " + (account.TryGetAssetBalances("USDT (unified)", out var u) ? u.TotalBalance : double.NaN));
+            Assert.True(account.TryGetAssetBalances("USDT (unified)", out var usdt));
+            Assert.Equal(60, Math.Round(usdt.ReservedBalance, 6));
+
+            server.PublishTrade("BTCUSDT", 31000, 1, "Buy");
+            var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = position.Quantity });
+            Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+            Assert.True(SpinWait.SpinUntil(() => !Core.Instance.Positions.Any(p => p.Symbol == contract), 60000));
+            Assert.True(SpinWait.SpinUntil(() => account.TryGetAssetBalances("USDT (unified)", out var b) && Math.Round(b.TotalBalance, 6) == 1037.78, 60000),
+                "P/L: " + (account.TryGetAssetBalances("USDT (unified)", out var w) ? w.TotalBalance : double.NaN));
+            Assert.Equal(0, Math.Round(usdt.ReservedBalance, 6));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
     }
 }
