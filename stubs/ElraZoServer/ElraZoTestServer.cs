@@ -2,7 +2,8 @@
 // vendor calls. A socket session takes the subscription sent on it: the market one its symbols and event filter, the
 // account one its event names; each order change (placed, filled, changed, canceled) goes to the account sessions
 // subscribed to "order" events, and PushQuote/PushTrade stream a quote or a time-and-sales event to the market sessions
-// subscribed to the symbol and that event type.
+// subscribed to the symbol and that event type; a pushed quote is the symbol's quote, which the quotes route answers
+// and fills use (mended: it was only streamed, so polls and fills kept the older quote).
 // Requests carry "Authorization: Bearer <token>"; another token is answered 401 with a JSON fault. The server keeps
 // securities, option contracts, trades (from which quotes, time and sales, and bars are computed), accounts with cash,
 // orders and positions, account history and closed positions (gain/loss), and the fundamentals of symbols: their
@@ -83,13 +84,16 @@ public sealed class ElraZoTestServer : LocalServer
     public string MarketEventTypeField { get; set; } = "type";
     public Dictionary<string, string> MarketEventTypes { get; } = new() { ["quote"] = "quote", ["timesale"] = "timesale" };
 
-    /// <summary>Streams a quote event to the market sessions subscribed to the symbol's quotes.</summary>
-    public void PushQuote(string symbol, double bid, double bidSize, double ask, double askSize, DateTime timeUtc) =>
+    /// <summary>Sets the symbol's quote and streams it to the market sessions subscribed to the symbol's quotes.</summary>
+    public void PushQuote(string symbol, double bid, double bidSize, double ask, double askSize, DateTime timeUtc)
+    {
+        SetQuote(symbol, bid, bidSize, ask, askSize, timeUtc);
         PushMarketEvent("quote", symbol, new JsonObject
         {
             ["bid"] = bid, ["bidsz"] = bidSize, ["bidexch"] = "Q", ["biddate"] = Ms(timeUtc).ToString(CultureInfo.InvariantCulture),
             ["ask"] = ask, ["asksz"] = askSize, ["askexch"] = "Q", ["askdate"] = Ms(timeUtc).ToString(CultureInfo.InvariantCulture)
         });
+    }
 
     /// <summary>Streams a time-and-sales event (with the symbol's quote at the time) to the sessions subscribed to them.</summary>
     public void PushTrade(string symbol, double price, double size, DateTime timeUtc)

@@ -35,7 +35,7 @@ public sealed class ElraZoStreamTests
             aapl.NewLast += onLast;
             ElraZoFixture.WaitFor(() => fixture.Server.Sessions.Any(s => s.State.TryGetValue("filter", out var f) && ((string[])f).Contains(a.r.낒낭())), "the subscription");
 
-            // values the REST quote and trades don't hold (170.00/170.30, last 171.00), so only the stream brings them
+            // values the REST quote and trades don't hold before the push (170.00/170.30, last 171.00)
             var time = DateTime.UtcNow.AddSeconds(-1);
             fixture.Server.PushQuote("AAPL", 171.11, 11, 171.22, 22, time);
             fixture.Server.PushTrade("AAPL", 171.40, 5, time);
@@ -52,6 +52,44 @@ public sealed class ElraZoStreamTests
         finally
         {
             live.Disconnect();
+            // the fixture's quote back (a pushed quote is the server's quote)
+            fixture.Server.SetQuote("AAPL", 170.00, 200, 170.30, 300, ElraZoFixture.HistoryStart.AddDays(1));
+        }
+    }
+
+    [Fact]
+    public void StreamedQuoteIsTheOneMarketOrdersFillAtAndPollsAnswer()
+    {
+        // a streamed quote once changed nothing on the server: fills and polls kept the older quote (400.50 ask)
+        var live = fixture.CreateConnection(ElraZoFixture.Token, ElraZo.CONNECTION_REAL);
+        Assert.True(live.Connect().Success);
+        var msft = live.GetSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
+        var polled = fixture.Symbol("MSFT");
+        var streamed = false;
+        var polledAsk = double.NaN;
+        QuoteHandler onStream = (_, q) => streamed |= q.Ask == 402.20;
+        QuoteHandler onPoll = (_, q) => polledAsk = q.Ask;
+        msft.NewQuote += onStream;
+        try
+        {
+            ElraZoFixture.WaitFor(() => fixture.Server.Sessions.Any(s => s.State.TryGetValue("symbols", out var x) && ((string[])x).Contains("MSFT")), "the subscription");
+            fixture.Server.PushQuote("MSFT", 402.10, 3, 402.20, 4, DateTime.UtcNow);
+            ElraZoFixture.WaitFor(() => streamed, "the streamed quote");
+            var account = live.BusinessObjects.GetAccount(ElraZoFixture.AccountId);
+            foreach (var side in new[] { Side.Buy, Side.Sell })
+                Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = msft, Account = account, Side = side, OrderTypeId = OrderType.Market, Quantity = 5, TimeInForce = TimeInForce.GoodForDay });
+            var trades = live.GetTrades(new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddDays(-1), To = DateTime.UtcNow.AddDays(1) });
+            Assert.Equal(new[] { 402.20, 402.10 }, trades.Where(t => t.Symbol?.Name == "MSFT" && Math.Abs(t.Quantity) == 5).OrderBy(t => t.Side).Select(t => t.Price));
+
+            polled.NewQuote += onPoll;
+            ElraZoFixture.WaitFor(() => polledAsk == 402.20, "the polled quote to be the streamed one");
+        }
+        finally
+        {
+            polled.NewQuote -= onPoll;
+            msft.NewQuote -= onStream;
+            live.Disconnect();
+            fixture.Server.SetQuote("MSFT", 399.50, 5, 400.50, 7, ElraZoFixture.HistoryStart.AddDays(1));
         }
     }
 

@@ -33,6 +33,7 @@ public sealed class ElraZoVendorTests
     public void SubscribedSymbolsReceivePolledQuotes()
     {
         // two symbols go in one request (their list once went out encoded twice, so neither was found)
+        fixture.Server.SetQuote("AAPL", 170.00, 200, 170.30, 300, ElraZoFixture.HistoryStart.AddDays(1));
         var aapl = fixture.Symbol("AAPL");
         var msft = fixture.Symbol("MSFT");
         var quotes = new List<(Symbol Symbol, Quote Quote)>();
