@@ -1,6 +1,6 @@
 // Stands in for: the LMAX broker's web sites as 060's browser accounts read them: the trading site's order history and
-// account statement exports and the account site's trade statement, as CSV records of the broker's own orders, fills
-// and commission charges in a range (UTC, both ends in). Each record is quoted (the part strips one character at each
+// account statement exports and the account site's trade statement, as CSV records of the broker's own orders, fills,
+// commission charges and realised profits/losses in a range (UTC, both ends in). Each record is quoted (the part strips one character at each
 // end of a record); the sites' record and field separators are the caller's, since the part reads them from its hidden
 // table (markers here).
 using System.Globalization;
@@ -32,13 +32,17 @@ public sealed partial class LmaxBroker
         return Math.Max(commission, terms.MinimumCommission);
     }
 
-    private void Charge(Deal deal)
+    private void Charge(Deal deal, decimal profit)
     {
         var order = deal.Execution.Order;
+        string description = $"{instruments[order.InstrumentId].Name} order {order.OrderId} fill {deal.Execution.ExecutionId}";
         order.Commission += deal.Commission;
         Balance -= deal.Commission;
-        ledger.Add(new Entry(deal.Time, "Commission", $"{instruments[order.InstrumentId].Name} order {order.OrderId} fill {deal.Execution.ExecutionId}",
-            deal.Commission, 0m, Balance, deal.Execution.ExecutionId));
+        ledger.Add(new Entry(deal.Time, "Commission", description, deal.Commission, 0m, Balance, deal.Execution.ExecutionId));
+        if (profit == 0)
+            return;
+        Balance += profit;
+        ledger.Add(new Entry(deal.Time, "Realised Profit/Loss", description, Math.Max(-profit, 0m), Math.Max(profit, 0m), Balance, deal.Execution.ExecutionId));
     }
 
     /// <summary>The trading site's order history: an order placed in the range a record.</summary>

@@ -4,8 +4,9 @@
 // prices it was given, announced on the event queue and read at /history/…) and trading (place, cancel, amend stops,
 // close out). A market order fills at once at the current price, and so does a limit order its price crosses (mended: it
 // rested); any other limit or stop order works until cancelled. Each
-// fill is charged its instrument's commission on the balance (LmaxBroker.Exports.cs: the web site's exports), and the
-// account's state goes to its subscribers after each fill (mended: they got it only when they asked).
+// fill is charged its instrument's commission on the balance (LmaxBroker.Exports.cs: the web site's exports), a fill that
+// closes a position books the realised profit or loss (price move x quantity x contract size) there too (mended: only the
+// commission was booked), and the account's state goes to its subscribers after each fill (mended: they got it only when they asked).
 using System.Collections.Concurrent;
 using System.Globalization;
 using System.IO.Compression;
@@ -415,10 +416,12 @@ public sealed partial class LmaxBroker : IDisposable
         var execution = new Execution { ExecutionId = nextExecutionId++, Price = price, Quantity = order.Quantity, Order = order };
         var deal = new Deal(DateTime.UtcNow, execution, username, CommissionOf(instruments[order.InstrumentId], order.Quantity, price));
         fills.Add(deal);
-        Charge(deal);
+        decimal open = PositionOfUnlocked(order.InstrumentId), closed = open * order.Quantity < 0 ? Math.Sign(open) * Math.Min(Math.Abs(open), Math.Abs(order.Quantity)) : 0m;
+        decimal average = closed == 0 ? 0m : openCosts[order.InstrumentId] / open;
+        Charge(deal, closed * (price - average) * instruments[order.InstrumentId].Contract.ContractSize);
         session.Events.Add(Event("execution", execution));
-        positions[order.InstrumentId] = PositionOfUnlocked(order.InstrumentId) + order.Quantity;
-        openCosts[order.InstrumentId] = positions[order.InstrumentId] == 0 ? 0m : openCosts.GetValueOrDefault(order.InstrumentId) + order.Quantity * price;
+        positions[order.InstrumentId] = open + order.Quantity;
+        openCosts[order.InstrumentId] = positions[order.InstrumentId] == 0 ? 0m : openCosts.GetValueOrDefault(order.InstrumentId) - closed * average + (order.Quantity + closed) * price;
         session.Events.Add(Event("position", new PositionEvent
         {
             AccountId = account.AccountId, InstrumentId = order.InstrumentId, OpenQuantity = positions[order.InstrumentId],

@@ -142,6 +142,24 @@ public sealed class LmaxClientTests
     }
 
     [Fact]
+    public void AccountSubscription_GetsTheBalanceWithTheRealisedProfitOfAClose()
+    {
+        const long pair = 4102;
+        fixture.Broker.SetPrice(pair, 1.5000m, 1.5002m, Ms(DateTime.UtcNow));
+        fixture.Client.CheckAccountStateRequest();
+        decimal before = fixture.Broker.Balance;
+
+        Assert.True(fixture.Client.PlaceOrder(new MarketOrderSpecification("5101", pair, 1m, TimeInForce.ImmediateOrCancel, null, null), out string orderId), orderId);
+        fixture.WaitForMessage<Execution>(e => e.Order.InstructionId == "5101");
+        fixture.Broker.SetPrice(pair, 1.5100m, 1.5102m, Ms(DateTime.UtcNow));
+        Assert.True(fixture.Client.ClosePosition(new ClosingOrderSpecification("5102", pair, "5101", -1m), out string error), error);
+
+        // (1.5100 - 1.5002) x 1 lot x 10,000, less 0.25 per 10,000 of each fill's notional
+        decimal expected = before + 98m - 0.25m * 1.5002m - 0.25m * 1.5100m;
+        fixture.WaitForMessage<Com.Lmax.Api.Account.AccountStateEvent>(e => e.Balance == expected);
+    }
+
+    [Fact]
     public void LimitOrder_TakesNewStops_AndWorksUntilCancelled()
     {
         Assert.True(fixture.Client.PlaceOrder(new LimitOrderSpecification("2001", LmaxFixture.GbpUsd, 1.1m, 1m, TimeInForce.GoodTilCancelled, 0.002m, null), out string orderId), orderId);

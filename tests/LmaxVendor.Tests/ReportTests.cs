@@ -198,8 +198,9 @@ public sealed class ReportTests
         Assert.Empty(charges);
         Assert.Equal(new[] { ComparingType.DateTime, ComparingType.String, ComparingType.String, ComparingType.String, ComparingType.Double, ComparingType.Double },
             report.Columns.Select(c => c.ValueType));
-        Assert.Equal(fills.Select(f => ("Commission", (double)f.Commission, 0.0)),
-            report.Rows.Select(r => ((string)r.Cells[1].Value, (double)r.Cells[4].Value, (double)r.Cells[5].Value)));
+        // and the loss the sell or buy that closed booked: (1.3000 - 1.3004) x 2 lots x 10,000
+        Assert.Equal(fills.Select(f => ("Commission", (double)f.Commission, 0.0)).Append(("Realised Profit/Loss", 8.0, 0.0)),
+            report.Rows.Select(r => ((string)r.Cells[1].Value, (double)r.Cells[4].Value, (double)r.Cells[5].Value)).OrderBy(r => r.Item1 != "Commission"));
         Assert.All(report.Rows, r => Assert.Equal(6, r.Cells.Count));
         Assert.Contains(fills[0].Execution.Order.OrderId, (string)report.Rows[0].Cells[2].Value);
     }
