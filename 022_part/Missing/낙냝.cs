@@ -31,6 +31,10 @@ internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListe
         return base.Connect(parameters);
     }
 
+    /// <summary>The account's stream manager is the connection's own: the manager of one address makes every stream's adapter
+    /// as its first listener's (its kind and secret key).</summary>
+    StreamConnectionManagerKey IStreamListener.ManagerKey => new StreamConnectionManagerKey(this.Id, this.Context.Settings.StreamConnectionLibrary);
+
     /// <summary>The exchange's plain order types: limit (good till cancel, immediate or cancel, fill or kill) and market.</summary>
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token) => new List<OrderType>
     {

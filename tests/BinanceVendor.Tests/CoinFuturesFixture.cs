@@ -24,9 +24,7 @@ public sealed class CoinFuturesFixture : IDisposable
         낗.낗남.RestEndpoint = Server.BaseAddress;
         낗.낗남.WssEndpoint = Server.StreamAddress + "?path=";
         낗.낗남.PortfolioMarginRestEndpoint = Server.BaseAddress;
-        // Its own stream address: with the COIN-M trading connection's, the second connection's account stream kept the
-        // first's position updates from arriving (not traced).
-        낗.낗남.PortfolioMarginWssEndpoint = Server.StreamAddress + "?portfolio=1&path=";
+        낗.낗남.PortfolioMarginWssEndpoint = Server.StreamAddress + "?path=";
         BinanceAPI.Clients.BinanceCoinMFuturesTradingClient.RebatesEndpoint = Server.BaseAddress;
 
         Core.Instance.Initialize();

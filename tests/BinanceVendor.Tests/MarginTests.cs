@@ -46,9 +46,7 @@ public sealed class MarginTests
     private Connection Connect(string apiKey, string secretKey)
     {
         fixture.Server.Trading.AddAccount(apiKey, secretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
-        // An address of its own: after a spot trading connection's on the same address, the margin stream's listen-token
-        // subscription went out as a signature subscription with the token as its API key (not traced).
-        낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress + "?margin=1";
+        낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress;
         var tradingItem = new SelectItem("{냡}", "{냡}");
         return Connect(new List<SettingItem>
         {
@@ -110,29 +108,46 @@ public sealed class MarginTests
 
     // A fill at the exchange moves the platform's margin balances: the exchange pushes the balances after it on the
     // account's listen-token stream (outboundAccountPosition), from which the vendor updates its account. On an account
-    // of its own.
+    // of its own; a spot trading connection of another account on the same user-data address gets its own fill's
+    // balances too (the trading connections of one address shared one stream manager, whose adapter the first one made
+    // with its kind and secret key: the other's subscription went out wrong and its stream got nothing).
     [Fact]
     public void A_margin_market_buy_moves_the_platforms_balances()
     {
+        fixture.Server.Trading.AddAccount("spot-neighbour", "spot-neighbour-secret", new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
+        var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == "{넁}");
+        var spot = Core.Instance.Connections.CreateConnection(info, new List<SettingItem>
+        {
+            new SettingItemGroup("{냧}", new List<SettingItem>
+            {
+                new SettingItemString("{넌냉}", "spot-neighbour", 0),
+                new SettingItemPassword("{넌넆}", new PasswordHolder("spot-neighbour-secret", false, null), 0),
+            }, 0),
+        });
         var connection = Connect("margin-buyer", "margin-buyer-secret");
+        Assert.True(spot.Connect().Success);
         try
         {
-            var account = (CryptoAccount)connection.BusinessObjects.Accounts.Single();
-            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            foreach (var (c, key) in new[] { (connection, "margin-buyer"), (spot, "spot-neighbour") })
             {
-                Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market,
-                Quantity = 0.01, TimeInForce = TimeInForce.GTC,
-            });
-            Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
+                var account = (CryptoAccount)c.BusinessObjects.Accounts.Single();
+                var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+                {
+                    Symbol = c.BusinessObjects.GetSymbol("BTCUSDT"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market,
+                    Quantity = 0.01, TimeInForce = TimeInForce.IOC,
+                });
+                Assert.True(placed.Status == TradingOperationResultStatus.Success, placed.Message);
 
-            fixture.Server.Trading.TryGetAccount("margin-buyer", out var held);
-            var usdt = (double)held.Balances["USDT"].Free;
-            SpotFixture.WaitFor(() => account.TryGetAssetBalances("BTC", out var btc) && btc.TotalBalance == 1.01
-                && account.TryGetAssetBalances("USDT", out var quote) && quote.TotalBalance == usdt, "the balances after the fill");
+                fixture.Server.Trading.TryGetAccount(key, out var held);
+                var usdt = (double)held.Balances["USDT"].Free;
+                SpotFixture.WaitFor(() => account.TryGetAssetBalances("BTC", out var btc) && btc.TotalBalance == 1.01
+                    && account.TryGetAssetBalances("USDT", out var quote) && quote.TotalBalance == usdt, key + "'s balances after the fill");
+            }
         }
         finally
         {
             connection.Disconnect();
+            spot.Disconnect();
         }
     }
 
