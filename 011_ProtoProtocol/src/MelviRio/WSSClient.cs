@@ -788,7 +788,17 @@ namespace MelviRio
                 // Measures the full time spent in SendRequest, including any wait for the shared
                 // lock, with a 10-second limit on the pong.
                 _pingTimeStopwatch.Restart();
-                SendRequest(new ClientRequestMsg { Ping = new PingMsg { Connected = true } }, _pongWaiter, welvanix.Token, null, false);
+                try
+                {
+                    SendRequest(new ClientRequestMsg { Ping = new PingMsg { Connected = true } }, _pongWaiter, welvanix.Token, null, false);
+                }
+                catch (Exception e)
+                {
+                    // A ping the socket can't send (closing under a disconnect that came while the timer ran) is
+                    // logged: thrown on the timer's thread, it ended the process.
+                    Log(e.Message, LoggingLevel.Error);
+                    return;
+                }
                 _pingTimeStopwatch.Stop();
 
                 PingTime = _pingTimeStopwatch.Elapsed;
