@@ -263,9 +263,16 @@ public class DomControlTests
         var modified = vendor.Modified.Single(m => m.OrderId == order.Id);
         Assert.Equal((98.5, 100.5), (modified.Price, modified.TakeProfit.Price));
 
-        Drag(sell, 101, 101.5);
-        Assert.True(SpinWait.SpinUntil(() => Modified() == 2, 60000));
-        modified = vendor.Modified.Last(m => m.OrderId == order.Id);
+        // the TP tool is under the mouse once the DOM's own timer has laid the column out again: dragged until the modify comes
+        for (int i = 0; i < 6 && Modified() < 2; i++)
+        {
+            SpinWait.SpinUntil(() => sellByPrice.Contains(101d), 10000);
+            Drag(sell, 101, 101.5);
+            SpinWait.SpinUntil(() => Modified() >= 2, 10000);
+        }
+        Assert.True(Modified() >= 2);
+        lock (vendor.Modified)
+            modified = vendor.Modified.Last(m => m.OrderId == order.Id);
         Assert.Equal((99d, 101.5), (modified.Price, modified.TakeProfit.Price));
     }
 
