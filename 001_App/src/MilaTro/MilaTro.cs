@@ -865,10 +865,12 @@ namespace MilaTro
                 {
                 case SubscribeQuoteType.Quote:
                     quoteSubscriptions.Add(info.MarketID);
+                    info.MarketDepthUpdate -= Info_MarketDepthUpdate;
                     info.MarketDepthUpdate += Info_MarketDepthUpdate;
                     break;
                 case SubscribeQuoteType.Level2:
                     depthSubscriptions.Add(info.MarketID);
+                    info.MarketDepthUpdate -= Info_MarketDepthUpdate;
                     info.MarketDepthUpdate += Info_MarketDepthUpdate;
                     dl = DepthLevels.All;
                     break;
@@ -886,10 +888,15 @@ namespace MilaTro
                                     LastSize = t.Volume
                                 });
 
+                    info.MarketTrade -= Info_MarketTrade;
                     info.MarketTrade += Info_MarketTrade;
                     break;
                 }
 
+            info.MarketHighLow -= Info_MarketHighLow;
+            info.MarketSettlement -= Info_MarketSettlement;
+            info.MarketPriceLimits -= Info_MarketPriceLimits;
+            info.MarketCheckSubscription -= Info_MarketCheckSubscription;
             info.MarketHighLow += Info_MarketHighLow;
             info.MarketSettlement += Info_MarketSettlement;
             info.MarketPriceLimits += Info_MarketPriceLimits;
@@ -1859,7 +1866,7 @@ namespace MilaTro
             }
         }
 
-        private static MessageTrade ToMessageTrade(T4.API.Trade t)
+        private MessageTrade ToMessageTrade(T4.API.Trade t)
         {
             return new MessageTrade
             {
@@ -1872,7 +1879,7 @@ namespace MilaTro
                 Price = (double)t.Market.PriceToReal(t.Price),
                 Quantity = (double)t.Volume,
                 Side = t.Order.BuySell == BuySell.Buy ? Side.Buy : Side.Sell,
-                DateTime = t.Time
+                DateTime = TimeZoneInfo.ConvertTimeToUtc(t.Time, serverTimeZone)
             };
         }
 
