@@ -89,6 +89,34 @@ public class StreamConnectionManagerTests
     }
 
     [Fact]
+    public void StreamsWhoseConnectFails_AreSubscribedOnALaterTick()
+    {
+        using var server = new StreamHubServer();
+        var listener = new Listener("one", new StreamConnectionManagerKey("hub-" + Guid.NewGuid(), StreamConnectionLibrary.NativeDotNet));
+        var attempts = 0;
+
+        // The first connect goes to a closed port and fails; later ones reach the hub.
+        var manager = StreamConnectionManagerFactory.RegisterListener(listener, new StreamConnectionManagerConfig
+        {
+            Endpoint = server.WsUrl("/ws"),
+            Limits = new StreamConnectionManagerLimits(10, 10, 10),
+            StreamAdapterFactory = _ => new HubAdapter(),
+            UrlHandler = (url, _) => Interlocked.Increment(ref attempts) == 1 ? "ws://127.0.0.1:1/ws" : url
+        });
+        try
+        {
+            manager.Subscribe(listener, [new StreamMetadata { Name = "ticker.C", Topic = TOPIC }, new StreamMetadata { Name = "ticker.D", Topic = TOPIC }]);
+
+            Assert.True(Wait.Until(() => server.SubscribersOf("ticker.C").Length == 1 && server.SubscribersOf("ticker.D").Length == 1, 15));
+            Assert.Equal(1, server.AcceptedSessions);
+        }
+        finally
+        {
+            StreamConnectionManagerFactory.UnregisterListener(listener);
+        }
+    }
+
+    [Fact]
     public void Requests_GetTheirMatchingReplies()
     {
         using var server = new StreamHubServer();

@@ -93,7 +93,8 @@ internal class StreamConnectionManager : IListenerSupportStreamConnectionManager
         // queue.
         try
         {
-            while (reconnectionQueue.TryDequeue(out var reconnectionItem))
+            var reconnectionCount = reconnectionQueue.Count;
+            while (reconnectionCount-- > 0 && reconnectionQueue.TryDequeue(out var reconnectionItem))
             {
                 ReconnectStreams(reconnectionItem);
             }
@@ -300,8 +301,8 @@ internal class StreamConnectionManager : IListenerSupportStreamConnectionManager
 
                 if (connectionWrapper == null)
                 {
-                    index++;
-                    continue;
+                    reconnectionQueue.Enqueue(new StreamSubscriptionItem(string.Empty, streams.Skip(index).ToArray(), true));
+                    break;
                 }
 
                 var streamsCountCanBeSubscribed = config.Limits.MaxStreamsPerConnector - connectionWrapper.SubscribedStreams.Length;
