@@ -111,6 +111,27 @@ public sealed class JaldeNorTests
         => Assert.Null(new BarchartWebServices("trader", "wrong").UserSettings);
 
     [Fact]
+    public void SignsInAndLoadsHistory_WithAPasswordOfQueryCharacters()
+    {
+        const string password = "p&ss+w=rd %";
+        using var server = new DdfplusTestServer("trader", password);
+        server.AddTrade("ESZ4", JaldeNorFixture.HistoryStart, 5000, 1);
+        var loginServer = Barchart_WebServices_API.LoginServer;
+        Barchart_WebServices_API.LoginServer = server.HttpUrl;
+        try
+        {
+            var api = new BarchartWebServices("trader", password);
+            Assert.NotNull(api.UserSettings);
+            var day = JaldeNorFixture.HistoryStart.Date;
+            Assert.Equal(5000d, Assert.Single(api.GetBars("ESZ4", day, day)).Close);
+        }
+        finally
+        {
+            Barchart_WebServices_API.LoginServer = loginServer;
+        }
+    }
+
+    [Fact]
     public void Instruments_AreTakenFromTheDayOldCache()
     {
         var folder = Path.Combine(fixture.CacheFolder, "again");

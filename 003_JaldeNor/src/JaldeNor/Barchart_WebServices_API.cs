@@ -136,7 +136,7 @@ namespace JaldeNor
         /// </summary>
         public List<BarChartWebServicesBar> GetHistoryLadder(string symbol, DateTime start, DateTime end)
         {
-            var lines = SendRequest(string.Format(ServiceHistoryLadder, UserSettings.PrimaryHistoryServerURL, user, password, symbol, start.ToString("yyyyMMdd"), end.ToString("yyyyMMdd")));
+            var lines = SendRequest(string.Format(ServiceHistoryLadder, UserSettings.PrimaryHistoryServerURL, Uri.EscapeDataString(user ?? string.Empty), Uri.EscapeDataString(password ?? string.Empty), symbol, start.ToString("yyyyMMdd"), end.ToString("yyyyMMdd")));
 
             var list = new List<BarChartWebServicesBar>();
 
@@ -167,7 +167,7 @@ namespace JaldeNor
         /// </summary>
         public List<BarChartWebServicesBar> GetHistoryBars(string symbol, DateTime start, DateTime end, int minutes = 1)
         {
-            var lines = SendRequest(string.Format(ServiceHistoryBars, UserSettings.PrimaryHistoryServerURL, user, password, symbol, start.ToString("s"), end.ToString("s"), minutes));
+            var lines = SendRequest(string.Format(ServiceHistoryBars, UserSettings.PrimaryHistoryServerURL, Uri.EscapeDataString(user ?? string.Empty), Uri.EscapeDataString(password ?? string.Empty), symbol, start.ToString("s"), end.ToString("s"), minutes));
 
             var list = new List<BarChartWebServicesBar>();
 
@@ -275,7 +275,7 @@ namespace JaldeNor
 
         private List<BarChartWebServicesTick> GetDayHistoryTicks(string symbol, DateTime start, DateTime end)
         {
-            var lines = SendRequest(string.Format(ServiceHistoryTicks, UserSettings.PrimaryHistoryServerURL, user, password, symbol, start.ToString("s"), end.ToString("s")));
+            var lines = SendRequest(string.Format(ServiceHistoryTicks, UserSettings.PrimaryHistoryServerURL, Uri.EscapeDataString(user ?? string.Empty), Uri.EscapeDataString(password ?? string.Empty), symbol, start.ToString("s"), end.ToString("s")));
 
             List<BarChartWebServicesTick> list = new List<BarChartWebServicesTick>();
 
@@ -304,7 +304,7 @@ namespace JaldeNor
         /// <returns>BarChartWebServicesUserSettings</returns>
         private BarChartWebServicesUserSettings GetUserSettings()
         {
-            var xml = GetXmlFromUrl(string.Format(ServiceLogin, user, password));
+            var xml = GetXmlFromUrl(string.Format(ServiceLogin, Uri.EscapeDataString(user ?? string.Empty), Uri.EscapeDataString(password ?? string.Empty)));
 
             if (xml.Element("instruments").Attribute("status").Value != "valid")
                 return null;
