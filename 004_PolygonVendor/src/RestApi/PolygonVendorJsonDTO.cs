@@ -30,10 +30,10 @@ public class PolygonSymbol
     public string CurrencyName { get; set; }
 
     /// <summary>
-    /// The contract name is "delisted_utcstring", so a reply carrying only "delisted_utc" leaves
+    /// The contract name is "delisted_utc"; a reply without it leaves
     /// this at DateTime.MinValue under a data contract serializer.
     /// </summary>
-    [DataMember(Name = "delisted_utcstring")]
+    [DataMember(Name = "delisted_utc")]
     public DateTime DelistedUtc { get; set; }
 
     [DataMember(Name = "last_updated_utc")]
