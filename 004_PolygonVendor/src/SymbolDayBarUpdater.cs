@@ -17,7 +17,7 @@ namespace PolygonVendor
         internal SymbolDayBarUpdater(string symbolId)
         {
             // Seed bar so SymbolId resolves before the first request. SymbolId comes from
-            // LastDayBar, so it becomes null if a request fails.
+            // LastDayBar, so it keeps its value if a request fails.
             LastDayBar = new DayBar(symbolId, Core.Instance.TimeUtils.DateTimeUtcNow);
         }
 
@@ -71,14 +71,14 @@ namespace PolygonVendor
             }
 			catch (Exception e)
             {
-                // Any exception is logged and falls through, storing a null bar. After that, ticks
-                // are ignored until a later request succeeds.
+                // Any exception is logged and falls through, keeping the previous bar. After that, ticks
+                // keep updating that bar until a later request succeeds.
                 Core.Instance.Loggers.Log(e);
             }
 
-            // Reached only after success or an exception. Either way it replaces the previous bar,
-            // possibly with null.
-            LastDayBar = dayBar;
+            // A new bar replaces the previous one only when this request produced one.
+            if (dayBar != null)
+                LastDayBar = dayBar;
             return dayBar;
         }
 

@@ -2,8 +2,10 @@ using System.Collections.Concurrent;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using PolygonVendor.Helpers;
+using PolygonVendor.RestApi;
 using PolygonVendor.RestApi.Internal;
 using PolygonServer;
+using TradingPlatform.BusinessLayer;
 
 namespace PolygonVendor.Tests;
 
@@ -125,5 +127,21 @@ public sealed class PolygonVendorTests
         Assert.Equal(("Latest", "third text", "http://127.0.0.1/n3"), (latest.title, latest.description, latest.article_url));
         Assert.Equal(new[] { "AAPL", "MSFT" }, latest.tickers);
         Assert.Equal(published.AddHours(2), latest.published_utc.ToUniversalTime());
+    }
+
+    [Fact]
+    public void AFailedDayBarRequest_KeepsTheBar_SoTicksStillWidenIt()
+    {
+        // The server has no snapshots: the request fails and is logged.
+        var updater = new SymbolDayBarUpdater("AAPL")
+        {
+            OHLCUpdateType = HistoryType.Last,
+            ApiKey = PolygonFixture.ApiKey,
+            GetSymbolAction = id => id == "AAPL" ? new PolygonSymbol { Ticker = "AAPL", Market = StringTable.StocksMarket() } : null
+        };
+        Assert.Null(updater.RequestDayBar());
+
+        Assert.Equal("AAPL", updater.SymbolId);
+        Assert.Equal(171.5, updater.ProcessLast(new Last("AAPL", 171.5, 10, PolygonFixture.HistoryStart))?.High);
     }
 }
