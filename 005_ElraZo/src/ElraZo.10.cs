@@ -757,8 +757,8 @@ namespace ElraZo
 			
 			var result = await placeOrderTask;
 			var responses = result?.Result;
-			// A missing status counts as success, the same as "ok".
-			if (responses?.Status is null or "ok")
+			// Only an "ok" status counts as success.
+			if (responses?.Status is "ok")
 			{
 				var getOpenOrders = BrokerApi.GetOrdersAsync(request.RequestParameters.AccountId, cancellationToken);
 				var orders = await getOpenOrders;
