@@ -707,6 +707,7 @@
                   {
                       return JsonSerializer.Deserialize<MessageMarketEventTradex>(ref reader);
                   }
+                  reader.Skip();
                   return null;
               }
               catch (Exception ex)
@@ -714,6 +715,7 @@
                   // Every failure is logged at error level and swallowed, so one bad message
                   // yields null instead of breaking the stream.
                   Core.Instance.Loggers.Log(ex, null, LoggingLevel.Error);
+                  reader.Skip();
               }
               return null;
           }

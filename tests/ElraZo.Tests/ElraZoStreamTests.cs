@@ -1,3 +1,6 @@
+using System.Text.Json;
+using ElraZo.WebSocketApi.Account;
+using ElraZo.WebSocketApi.Market;
 using TradingPlatform.BusinessLayer;
 
 namespace ElraZo.Tests;
@@ -17,6 +20,16 @@ public sealed class ElraZoStreamTests
         fixture.Server.MarketEventTypeField = a.r.냎냝();
         fixture.Server.MarketEventTypes["quote"] = a.r.낒낒();
         fixture.Server.MarketEventTypes["timesale"] = a.r.낒낭();
+    }
+
+    [Fact]
+    public void StreamEventsOfAnotherType_AreReadAsNull()
+    {
+        var market = new JsonSerializerOptions { Converters = { new MarketEventJsonConverter() } };
+        Assert.Null(JsonSerializer.Deserialize<MessageMarketEventBase>($"{{\"{a.r.냎냝()}\":\"other\",\"symbol\":\"AAPL\"}}", market));
+
+        var account = new JsonSerializerOptions { Converters = { new MessageAccountConverter() } };
+        Assert.Null(JsonSerializer.Deserialize<MessageAccountBase>("{\"event\":\"other\",\"id\":1}", account));
     }
 
     [Fact]

@@ -54,7 +54,10 @@ internal sealed class MessageAccountConverter : JsonConverter<MessageAccountBase
                 lookahead.Skip();
             }
 
-            // A missing or unknown event yields null rather than an exception.
+            // A missing or unknown event is skipped and yields null rather than an exception.
+            if (_event is not (AccountEventNames.Order or AccountEventNames.Heartbeat))
+                reader.Skip();
+
             return _event switch
             {
                 AccountEventNames.Order => JsonSerializer.Deserialize<MessageAccountEventOrder>(ref reader),
@@ -65,6 +68,7 @@ internal sealed class MessageAccountConverter : JsonConverter<MessageAccountBase
         catch (Exception e)
         {
             Core.Instance.Loggers.Log(e);
+            reader.Skip();
         }
 
         return default;
