@@ -47,8 +47,7 @@ public sealed partial class ElraZo : Vendor
                     // since closed are not removed here.
                     냛낤[position.Id] = position;
                     // The symbol-keyed cache holds one position per symbol. When several accounts
-                    // hold the same symbol, the last account read wins, and PlaceOrder consults it
-                    // regardless of account.
+                    // hold the same symbol, the last account read wins.
                     냛냭[position.Symbol] = position;
                 }
             }
@@ -105,11 +104,13 @@ public sealed partial class ElraZo : Vendor
 
         string orderSide;
 
-        // The open or close action depends on the cached position for this symbol. With no
-        // position, or an order on the same side as the position (positive quantity with Buy,
-        // negative with Sell), the order opens or adds. Otherwise it closes. The cache is filled
-        // only by GetPositions, so a stale cache picks the wrong action.
-        if (!냛냭.TryGetValue(parameters.SymbolId, out Position openPosition) ||
+        // The open or close action depends on the current position for this symbol in the order's
+        // account. With no position, or an order on the same side as the position (positive
+        // quantity with Buy, negative with Sell), the order opens or adds. Otherwise it closes.
+        // The position is read from the broker for this account before each order.
+        Position openPosition = 냊낮.GetPositions(parameters.Account.Id, parameters.CancellationToken)?.Positions?.Position?
+            .FirstOrDefault(p => p.Symbol == parameters.SymbolId);
+        if (openPosition is null ||
             (openPosition.Quantity > 0 && parameters.Side == Side.Buy) ||
             (openPosition.Quantity < 0 && parameters.Side == Side.Sell))
         {

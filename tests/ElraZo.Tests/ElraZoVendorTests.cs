@@ -136,6 +136,21 @@ public sealed class ElraZoVendorTests
     }
 
     [Fact]
+    public void SellingAHoldingBoughtElsewhere_ClosesIt()
+    {
+        // bought outside the platform, after the positions were read at connect
+        fixture.Server.SubmitOrder(ElraZoFixture.AccountId, new() { ["class"] = "equity", ["symbol"] = "MSFT", ["side"] = "buy", ["quantity"] = "3", ["type"] = "market", ["duration"] = "day" });
+        var closing = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("MSFT"), Account = fixture.Connection.BusinessObjects.GetAccount(ElraZoFixture.AccountId), Side = Side.Sell,
+            OrderTypeId = OrderType.Market, Quantity = 3, TimeInForce = TimeInForce.GoodForDay
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, closing.Status);
+        Assert.Equal("sell", fixture.Server.LastOrderRequest["side"]);
+        Assert.False(fixture.Server.HasPosition(ElraZoFixture.AccountId, "MSFT"));
+    }
+
+    [Fact]
     public void MarketOrderFillsAtTheQuote()
     {
         // the brokerage quotes MSFT 399.50/400.50 (its last trade 400): a buy takes the ask, a sell (closing it) the bid
