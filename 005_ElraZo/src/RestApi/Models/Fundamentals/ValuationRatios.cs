@@ -191,7 +191,7 @@ public class ValuationRatios
     [JsonPropertyName("p_e_ratio10_year_low")]
     public float p_e_ratio10_year_low { get; set; }
     
-    [JsonPropertyName("normalizep_e_ratio1_year_averaged_diluted_e_p_s_growth")]
+    [JsonPropertyName("p_e_ratio1_year_average")]
     public float p_e_ratio1_year_average { get; set; }
     
     [JsonPropertyName("p_e_ratio1_year_high")]
