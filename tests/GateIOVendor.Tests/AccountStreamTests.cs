@@ -158,6 +158,21 @@ public sealed class AccountStreamTests
         fixture.WaitFor(() => Core.Instance.GetPositionById("BTC_USDT.usdt", fixture.Private.Id) == null, "the position to close");
     }
 
+    // Fault: a futures order the exchange ends as "reduce_out" (snake case, not a member of the model) failed to read and stayed open.
+    [Fact]
+    public void FuturesOrderEndedAsReduceOut_LeavesTheCore()
+    {
+        fixture.WaitFor(() => fixture.Server.IsSubscribed(GateIOWebsocketChannels.FuturesOrders, "BTC_USDT"), "the futures order channel");
+        var order = Place("BTC_USDT.usdt", Side.Buy, 29000, 1);
+        fixture.Server.Publish(GateIOWebsocketChannels.FuturesOrders, "BTC_USDT", new JsonArray(new JsonObject
+        {
+            ["id"] = long.Parse(order.Id), ["contract"] = "BTC_USDT", ["size"] = 1, ["left"] = 1, ["price"] = "29000", ["tif"] = "gtc",
+            ["status"] = "finished", ["finish_as"] = "reduce_out", ["create_time"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds()
+        }));
+        fixture.WaitFor(() => Core.Instance.GetOrderById(order.Id, fixture.Private.Id) == null, "the ended order to go");
+        fixture.Server.CancelByExchange(order.Id);
+    }
+
     // Job: orders history: finished spot and futures orders come back from the exchange as they ended.
     [Fact]
     public void OrdersHistory_HoldsFilledAndCancelledOrders()

@@ -12,8 +12,10 @@ enum GateIOFuturesOrderfinishAs
 	cancelled,
 	liquidated,
 	ioc,
-	autoDeleveraged,
-	reduceOnly,
+	auto_deleveraged,
+	reduce_only,
 	stp,
-	_new
+	_new,
+	position_closed,
+	reduce_out
 }
