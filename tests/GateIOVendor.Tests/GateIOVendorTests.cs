@@ -1,5 +1,7 @@
 using System.Text.Json.Nodes;
+using GateIOVendor.API.REST.Models;
 using GateIOVendor.API.Websocket;
+using Newtonsoft.Json;
 using TradingPlatform.BusinessLayer;
 
 namespace GateIOVendor.Tests;
@@ -19,6 +21,15 @@ public sealed class GateIOVendorTests
         Assert.Equal((SymbolType.Crypto, 0.01, 0.001, 0.001), (eth.SymbolType, eth.TickSize, eth.MinLot, eth.LotStep));
         var swap = fixture.Public.BusinessObjects.GetSymbol("BTC_USDT.usdt");
         Assert.Equal((SymbolType.Swap, 0.1, 0.0001), (swap.SymbolType, swap.TickSize, swap.LotSize));
+    }
+
+    [Fact]
+    public void SpotPairWithoutAmountLimits_IsRead()
+    {
+        // The exchange sends null for an amount that has no limit.
+        var pair = JsonConvert.DeserializeObject<GateIOSpotSymbol>(
+            "{\"id\":\"NEW_USDT\",\"base\":\"NEW\",\"quote\":\"USDT\",\"min_base_amount\":null,\"max_base_amount\":null,\"max_quote_amount\":null,\"precision\":4,\"amount_precision\":2}");
+        Assert.Equal(("NEW_USDT", 0d, 0d), (pair.Name, pair.MinBaseAmount, pair.MaxBaseAmount));
     }
 
     [Fact]

@@ -85,10 +85,10 @@ namespace GateIOVendor.API.REST.Models
         [JsonProperty("fee")]
         public string Fee { get => _fee; set => _fee = value; }
         /// <summary>
-        /// Plain double: a JSON null here makes Newtonsoft fail, since the field has no converter
-        /// that tolerates null.
+        /// Same converter as MinQuoteAmount, so a JSON null ("no limit") reads as 0.
         /// </summary>
         [JsonProperty("min_base_amount")]
+        [JsonConverter(typeof(JsonStringToDoubleOrDefaultConverter))]
         public double MinBaseAmount { get => _minBaseAmount; set => _minBaseAmount = value; }
         /// <summary>
         /// Read through the string-to-double-or-default converter, so a missing or unparsable value
@@ -102,6 +102,7 @@ namespace GateIOVendor.API.REST.Models
         /// "No limit" cannot be told apart from a real value here.
         /// </summary>
         [JsonProperty("max_base_amount")]
+        [JsonConverter(typeof(JsonStringToDoubleOrDefaultConverter))]
         public double MaxBaseAmount { get => _maxBaseAmount; set => _maxBaseAmount = value; }
         /// <summary>
         /// Same converter as MinQuoteAmount. A "no limit" value from the exchange surfaces as
