@@ -161,7 +161,7 @@ namespace GateIOVendor.API.Websocket.Helpers
             {
                 if (subscribed.Count > 0)
                 {
-                    foreach(var subscribe in subscribed)
+                    foreach(var subscribe in subscribed.ToList())
                     {
                         WebsocketRequest request = null;
                         if (subscribe.Value.Count > 0)
@@ -183,7 +183,7 @@ namespace GateIOVendor.API.Websocket.Helpers
 
                 if (unsubscribed.Count > 0)
                 {
-                    foreach (var unsubscribe in unsubscribed)
+                    foreach (var unsubscribe in unsubscribed.ToList())
                     {
                         WebsocketUnsubscribe request = null;
                         if (unsubscribe.Value.Count > 0)
