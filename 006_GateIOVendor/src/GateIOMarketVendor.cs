@@ -275,8 +275,8 @@ namespace GateIOVendor
 
     /// <summary>
     /// Tick history is requested in one-hour steps, minute bars in one-day steps and day bars in
-    /// 1000-day steps. Mark history is offered only for tick aggregation, while time aggregation
-    /// allows Last only.
+    /// 1000-day steps. Tick aggregation allows Last only, while mark history is offered for time
+    /// aggregation.
     /// </summary>
     public override HistoryMetadata GetHistoryMetadata(CancellationToken cancelationToken)
     {
@@ -288,14 +288,14 @@ namespace GateIOVendor
           GateIOStrings.TimeAggregation()
         },
         AllowedPeriodsHistoryAggregationTime = GateIOPeriods.AllowedPeriods,
-        AllowedHistoryTypesHistoryAggregationTick = new HistoryType[2]
+        AllowedHistoryTypesHistoryAggregationTick = new HistoryType[1]
+        {
+          HistoryType.Last
+        },
+        AllowedHistoryTypesHistoryAggregationTime = new HistoryType[2]
         {
           HistoryType.Last,
           HistoryType.Mark
-        },
-        AllowedHistoryTypesHistoryAggregationTime = new HistoryType[1]
-        {
-          HistoryType.Last
         },
         DownloadingStep_Tick = TimeSpan.FromHours(1.0),
         DownloadingStep_Minute = TimeSpan.FromDays(1.0),
