@@ -90,6 +90,7 @@ namespace GateIOVendor
         }
         public override void OnConnected(CancellationToken token)
         {
+            api.UnregisterListeners(new Action<GateIOSpotOrder>(this.OnOrderUpdate));
             api.OnOrderUpdate(new Action<GateIOSpotOrder>(this.OnOrderUpdate));
             base.OnConnected(token);
         }
@@ -110,7 +111,10 @@ namespace GateIOVendor
                     // snapshot id decides which of them still apply.
                     case SubscribeQuoteType.Level2:
                         this.api.SubscribeDepthOrderBookUpdate(condition);
-                        this.RequestOrderBookSnapshot(condition);
+                        lock (this.syncObj)
+                        {
+                            this.RequestOrderBookSnapshot(condition);
+                        }
                         break;
                     case SubscribeQuoteType.Last:
                         this.api.SubscribeTradeUpdate(condition);
