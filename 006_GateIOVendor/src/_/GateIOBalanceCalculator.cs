@@ -128,6 +128,7 @@ namespace 냎
             CurrentCryptoAccount = null;
             CurrentBalance = null;
             CurrentAccount = null;
+            CurrentSymbol = null;
         }
 
         protected override string GetTotalLinkText()
