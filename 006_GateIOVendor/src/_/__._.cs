@@ -396,8 +396,8 @@ namespace 낰
             if (낡넀.TryGetValue(a.ac.넏(), out socket))
             {
                 // Futures channels are scoped to userId. The balance channel gets only userId, and
-                // the others also add a.ac.냲(). a.ac.낒냊() has no branch in HandleFuturesMessage,
-                // so its updates are not raised.
+                // the others also add a.ac.냲(). a.ac.낒냊() updates are raised through
+                // FuturesAutoOrderReceived.
                 Subscribe(a.ac.낒냓(), socket, new string[] { userId, a.ac.냲() });
                 Subscribe(a.ac.낒냷(), socket, new string[] { userId });
                 Subscribe(a.ac.낒냌(), socket, new string[] { userId, a.ac.냲() });
@@ -497,6 +497,12 @@ namespace 낰
                     foreach (var item in items)
                         futuresPositionReceived?.Invoke(item);
                 }
+                else if (channel == a.ac.낒냊())
+                {
+                    var items = result.ToObject<global::냎.냎냏[]>();
+                    foreach (var item in items)
+                        futuresAutoOrderReceived?.Invoke(item);
+                }
                 else if (channel == a.ac.낒냛())
                 {
                     var items = result.ToObject<낰냸[]>();
@@ -541,9 +547,9 @@ namespace 낰
                     if (!string.IsNullOrEmpty(query))
                         url += a.ac.낭냗() + query;
 
-                    // ResponseHeadersRead returns as soon as the headers arrive, so the body is
-                    // read later by 낿<T>. .Result blocks the calling thread.
-                    return client.GetAsync(url, HttpCompletionOption.ResponseHeadersRead, cancellation)?.Result;
+                    // ResponseContentRead buffers the body before the client is disposed, so the
+                    // body can be read later by 낿<T>. .Result blocks the calling thread.
+                    return client.GetAsync(url, HttpCompletionOption.ResponseContentRead, cancellation)?.Result;
                 }
             }
 
@@ -676,8 +682,8 @@ namespace 낰
                 // Take from=100, to=500 and limit=100. If the first page holds 100 items ending at
                 // time 320, the next call uses 320 as its "before" value.
                 var items = load(cursor);
-                // An empty page ends paging. A null page would throw here.
-                if (items.Length == 0)
+                // An empty or null page ends paging.
+                if (items == null || items.Length == 0)
                     break;
 
                 foreach (var item in items)
