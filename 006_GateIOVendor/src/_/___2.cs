@@ -257,7 +257,7 @@ namespace 냎
             this.contractsProvider.낿(contracts);
         }
         /// <summary>
-        /// Walks pages backwards in time from the start cursor, keeping items between StartDateTime
+        /// Walks pages backwards in time from EndDateTime, keeping items between StartDateTime
         /// and EndDateTime. Paging stops on cancel, an empty page, an item older than the start, or
         /// a page shorter than BarsPerRequest.
         /// </summary>
@@ -268,7 +268,7 @@ namespace 냎
             int BarsPerRequest = 100)
             where T : 냎냛
         {
-            var cursor = StartDateTime;
+            var cursor = EndDateTime;
             var items = new System.Collections.Generic.List<T>();
             bool hasMore = true;
             while (hasMore)
@@ -293,9 +293,9 @@ namespace 냎
                         items.Add(item);
                     }
                 }
-                // The next cursor is the second-to-last item's time, so pages overlap by at least
-                // one item and duplicates can be kept. A one-item page throws here.
-                cursor = page[page.Count() - 2].Time;
+                // The next cursor is the last item's time, so pages overlap only by items sharing
+                // that time.
+                cursor = page[page.Length - 1].Time;
                 if (hasMore)
                 {
                     // A full page, e.g. 100 items with BarsPerRequest 100, means more may follow;
