@@ -74,14 +74,13 @@ namespace BookHeatMapSuport
 
             foreach (var vfield in _vfieldsToCalculate)
             {
-                // Bar sets are reused per field across calls; AllocateBars appends to the existing
-                // list instead of replacing it.
-                if (!_calculatedVolumeStreamBarsFromCachedHistory.TryGetValue(vfield, out var volumeStreamBars))
-                {
-                    _calculatedVolumeStreamBarsFromCachedHistory[vfield] = volumeStreamBars = new VolumeStreamBars(
-                        _intervalGenerator, vfield, _calculationMode, _period);
+                // Bar sets are rebuilt per field on each call so they follow the current interval
+                // generator; AllocateBars fills the new list.
+                if (_calculatedVolumeStreamBarsFromCachedHistory.TryGetValue(vfield, out var volumeStreamBars))
+                    volumeStreamBars.Dispose();
 
-                }
+                _calculatedVolumeStreamBarsFromCachedHistory[vfield] = volumeStreamBars = new VolumeStreamBars(
+                    _intervalGenerator, vfield, _calculationMode, _period);
 
                 volumeStreamBars.AllocateBars();
             }
@@ -183,7 +182,7 @@ namespace BookHeatMapSuport
 
             internal void AllocateBars()
             {
-                var i = 0;
+                var i = _volumeStreamBars.Count;
 
                 foreach (var interval in _intervalGenerator.Intervals)
                 {
@@ -230,9 +229,7 @@ namespace BookHeatMapSuport
                         if (interval.IsEmpty)
                             return;
 
-                        // Assumes _lastBar is set, which holds once AllocateBars produced at least
-                        // one interval.
-                        volumeStreamBar = new VolumeStreamBar(_lastBar.Index + 1, interval);
+                        volumeStreamBar = new VolumeStreamBar(_volumeStreamBars.Count, interval);
                         _volumeStreamBars.Add(volumeStreamBar);
                     }
 
