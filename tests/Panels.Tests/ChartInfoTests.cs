@@ -198,6 +198,18 @@ public class ChartInfoTests
         Assert.Equal(((string)Plugins.GetType("g.qf", true)!.GetMethod("낒낤")!.Invoke(null, null)!).Length, Get<int>(row, "ValueLength"));
     });
 
+    // The info window's close column shows the bar's close, the series' close slot that the change column reads too.
+    [Fact]
+    public void The_close_column_shows_the_bars_close() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, _) = LoadedChartItems("CHI6");
+        var close = New("ChartInfo.CloseValue", chart);
+
+        Call(close, "UpdateValue", new InfoWindowData { BarIndex = 1 });
+
+        Assert.Equal(chart.Instrument.FormatPrice(chart.MainCashItemSeries.GetValue(1, (int)PriceType.Close)), Get<string>(close, "FormattedValue"));
+    });
+
     /// <summary>The host's template store (037's SettingsManager keeps them in files): templates by type, group and name.</summary>
     public class TemplateStore : DispatchProxy
     {

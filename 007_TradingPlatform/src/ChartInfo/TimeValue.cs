@@ -110,8 +110,8 @@ class CloseValue : ItemColumn
         if (난.난냮.낿(a.BarIndex, Series))
             return base.GetFormattedValue(a);
 
-        // Reads the series value at slot 7 for this bar.
-        double value = Series.GetValue(a.BarIndex, 7);
+        // Reads the series value at slot 3 for this bar.
+        double value = Series.GetValue(a.BarIndex, 3);
 
         if (!(value > 0))
             return NO_VALUE_LABEL;
