@@ -588,7 +588,7 @@ namespace ChartTradingToolsStyles
                 var priceScaleMarkerSetting = settings.GetItemByName(this.UniqueId + g.qf.납냭());
                 priceScaleMarkerSetting.Relation = priceScaleMarkerVisibility2;
                 settings.Add(new SettingItemPairColor(this.UniqueId + g.qf.낙냸(),
-                    new PairColor(this.ProfitPriceScaleMarkerColor, this.SellPriceScaleMarkerColor, loc._(g.qf.낙냘(), null, g.qf.낙냖()), loc._(g.qf.낙날(), null, g.qf.낙냖())), 100)
+                    new PairColor(this.ProfitPriceScaleMarkerColor, this.LossPriceScaleMarkerColor, loc._(g.qf.낙냘(), null, g.qf.낙냖()), loc._(g.qf.낙날(), null, g.qf.낙냖())), 100)
                 {
                     Text = loc._(g.qf.냬낿(), null, g.qf.낙냖()),
                     SeparatorGroup = priceScaleMarkerSetting.SeparatorGroup,
