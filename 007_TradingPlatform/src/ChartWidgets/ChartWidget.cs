@@ -103,7 +103,7 @@ namespace ChartWidgets
 				x -= width;
 				break;
 			case WidgetAlignment.Center:
-				x += width / 2;
+				x -= width / 2;
 				break;
 			}
 			this.ClientRectangle = new Rectangle
