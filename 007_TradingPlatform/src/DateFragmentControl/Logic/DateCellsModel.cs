@@ -353,7 +353,8 @@ namespace DateFragmentControl.Logic
             else if (cellFormat.Contains(g.qf.냎난()))
             {
                 DateTime dateTime3 = result.AddYears(delta);
-                result2 = new DateTime(dateTime3.Year, result.Month, result.Day, result.Hour, result.Minute, result.Second);
+                int num4 = DateTime.DaysInMonth(dateTime3.Year, result.Month);
+                result2 = new DateTime(dateTime3.Year, result.Month, (result.Day > num4) ? num4 : result.Day, result.Hour, result.Minute, result.Second);
             }
             else if (cellFormat.Contains(g.qf.낭나()) || cellFormat.Contains(g.qf.냎냣()))
             {
