@@ -56,4 +56,20 @@ public class ChartCentreTests
         Assert.Null(assignments.Find("conn", null, "ES"));
         Assert.Equal(new[] { EntityLifecycle.Added, EntityLifecycle.Added, EntityLifecycle.Removed }, told);
     }
+
+    // A rounded plate with a gradient fill and no size (a collapsed item) draws nothing, and painting goes on.
+    [Fact]
+    public void A_gradient_plate_of_no_size_draws_nothing()
+    {
+        var draw = typeof(ChartSeriesRelativeDataConverter).Assembly.GetType("DrawingHelpers.GraphicsDrawingExtensions", true)!
+            .GetMethods(System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic)
+            .Single(m => m.Name == "DrawRoundedRectangle" && m.GetParameters().Length == 13 && m.GetParameters()[4].ParameterType == typeof(System.Drawing.Color));
+        using var bitmap = new System.Drawing.Bitmap(50, 50);
+        using var graphics = System.Drawing.Graphics.FromImage(bitmap);
+        using var pen = new System.Drawing.Pen(System.Drawing.Color.Black);
+
+        draw.Invoke(null, [graphics, new System.Drawing.Rectangle(10, 10, 0, 20), 3, "", System.Drawing.Color.Red, System.Drawing.Color.Blue, System.Drawing.Color.Black, pen, false, null, null, false, false]);
+
+        Assert.Equal(0, bitmap.GetPixel(10, 15).A);
+    }
 }

@@ -560,6 +560,10 @@ namespace DrawingHelpers
 
 		internal static void DrawRoundedRectangle(this Graphics graphics, Rectangle bounds, int radius, string text, Color gradientStartColor, Color gradientEndColor, Color textColor, Pen borderPen, bool drawHighlight, StringFormat format, Font font, bool rightCornersOnly, bool leftCornersOnly)
 		{
+			if (bounds.Width == 0 || bounds.Height == 0)
+			{
+				return;
+			}
 			// An angle of 90 degrees runs the gradient from top to bottom: the start colour at the
 			// top, the end colour at the bottom.
 			LinearGradientBrush linearGradientBrush = new LinearGradientBrush(bounds, gradientStartColor, gradientEndColor, 90f);
