@@ -104,6 +104,7 @@ namespace DrawingTools
             if (this.reloadRequested || this.moveFinished)
             {
                 var needRequestData = true;
+                var previousLeftRange = this.vwapTool.LeftRange;
                 // After a move, the left range is taken from the dragged point. Otherwise the
                 // stored time is snapped again to a bar, which keeps the range when the view or
                 // aggregation changes.
@@ -146,14 +147,14 @@ namespace DrawingTools
 
                 if (!this.vwapTool.IsAnchored)
                 {
-                    // Reaching the current time before and after a move leaves the loaded data
-                    // valid, because the cache is still processing in realtime. A new request is
-                    // skipped in that case.
+                    // A move that keeps the left range and reaches the current time before and
+                    // after leaves the loaded data valid, because the cache is still processing in
+                    // realtime. A new request is skipped in that case.
                     if (this.moveFinished || this.vwapTool.RightRange == default)
                     {
                         var previousRightRange = this.vwapTool.RightRange;
                         this.vwapTool.RightRange = this.GetBarTime(ww, series, this.vwapTool.Points[rightPointIndex][0], false);
-                        if (previousRightRange >= Core.Instance.TimeUtils.DateTimeUtcNow && this.vwapTool.RightRange >= Core.Instance.TimeUtils.DateTimeUtcNow)
+                        if (previousLeftRange == this.vwapTool.LeftRange && previousRightRange >= Core.Instance.TimeUtils.DateTimeUtcNow && this.vwapTool.RightRange >= Core.Instance.TimeUtils.DateTimeUtcNow)
                         {
                             needRequestData = false;
                         }
