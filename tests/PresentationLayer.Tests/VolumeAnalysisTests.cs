@@ -93,4 +93,50 @@ public class VolumeAnalysisTests
         Assert.Equal(1, data.PriceLevels[100.01].BuyVolume);
         Assert.Equal(3, data.PriceLevels[100.01].SellVolume);
     }
+
+    // The stacked imbalance settings take back a stored maximum of zones (a restored value, not one typed by hand) as
+    // they take back their other values.
+    [Fact]
+    public void Stacked_imbalance_settings_restore_the_maximum_of_zones()
+    {
+        var type = typeof(TradingPlatform.PresentationLayer.Plugins.FormattedValueProvider).Assembly.GetType("StackedImbalance.StackedImbalanceSettings", true);
+        var settings = (ICustomizable)Activator.CreateInstance(type, nonPublic: true);
+        var items = settings.Settings;
+        items.Single(i => i.Text == "Max Zones Count").Value = 50;
+
+        settings.Settings = items;
+
+        Assert.Equal(50, type.GetProperty("MaxZonesCount").GetValue(settings));
+    }
+
+    // A single-level imbalance zone (buys at 100.25 ten times the sells below) ends at the bar after the one it formed
+    // on, however many bars follow.
+    [Fact]
+    public void A_single_level_imbalance_zone_ends_at_the_next_bar()
+    {
+        var plugins = typeof(TradingPlatform.PresentationLayer.Plugins.FormattedValueProvider).Assembly;
+        var settings = Activator.CreateInstance(plugins.GetType("StackedImbalance.StackedImbalanceSettings", true), nonPublic: true);
+        var calculator = Activator.CreateInstance(plugins.GetType("ImbalanceZones.ImbalanceZoneCalculator", true), [settings]);
+        var start = new DateTime(2026, 1, 5, 10, 0, 0, DateTimeKind.Utc);
+        IHistoryItem previous = null;
+        for (int minute = 0; minute < 4; minute++)
+        {
+            var bar = new HistoryItemBar
+            {
+                TicksLeft = start.AddMinutes(minute).Ticks, Open = 100, High = 100.25, Low = 100, Close = 100.25,
+                VolumeAnalysisData = new VolumeAnalysisData
+                {
+                    Total = new VolumeAnalysisItem(),
+                    PriceLevels = new() { [100] = new VolumeAnalysisItem { BuyVolume = 1, SellVolume = 1 }, [100.25] = new VolumeAnalysisItem { BuyVolume = 10, SellVolume = 1 } }
+                }
+            };
+            calculator.GetType().GetMethod("Update").Invoke(calculator, new object[] { bar, previous, minute, 0.25, 1, false });
+            previous = bar;
+        }
+        calculator.GetType().GetMethod("PublishZones").Invoke(calculator, null);
+
+        var zones = (System.Collections.IDictionary)calculator.GetType().GetProperty("HistoryZones").GetValue(calculator);
+        var first = ((System.Collections.IEnumerable)zones[start.Ticks]).Cast<object>().Single();
+        Assert.Equal(start.AddMinutes(1).Ticks, (long)first.GetType().GetProperty("RightTime").GetValue(first));
+    }
 }

@@ -407,6 +407,9 @@ namespace ImbalanceZones
                     foreach (var zone in historyZonesCache)
                     {
                         // Single-level zones last one bar: each closes at the bar after it formed.
+                        if (zone.IsFinished)
+                            continue;
+
                         zone.IsFinished = true;
                         zone.RightTime = historyItem.TicksLeft;
                     }
