@@ -141,13 +141,13 @@ namespace ImbalanceZones
             }
 
             // Check if zone requirements are met
-            if (buyLevelsCount == requiredLevelsCount)
+            if (buyZone != null && buyLevelsCount == requiredLevelsCount)
             {
                 buyZone.TopPrice = price;
                 Zones.Add(buyZone);
             }
 
-            if (sellLevelsCount == requiredLevelsCount)
+            if (sellZone != null && sellLevelsCount == requiredLevelsCount)
             {
                 sellZone.TopPrice = price;
                 Zones.Add(sellZone);
