@@ -719,6 +719,7 @@ namespace InfoWindowItems
             this.vwapRenderer = vwapRenderer;
             this.shortName = shortName;
             this.longName = longName;
+            Localize();
         }
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
