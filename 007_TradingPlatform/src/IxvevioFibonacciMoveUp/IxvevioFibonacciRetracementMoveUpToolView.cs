@@ -33,9 +33,9 @@ namespace IxvevioFibonacciMoveUp
                 return;
             if (!levelOption.ShowExtension && !levelOption.ShowExtensionLine)
                 return;
-            // Points 2 and 3 are read below to place the zone horizontally, so fewer than three
+            // Points 2 and 3 are read below to place the zone horizontally, so fewer than four
             // screen points means nothing to anchor it to.
-            if (screenPoints.Length < 3)
+            if (screenPoints.Length < 4)
                 return;
 
             SolidBrush extensionBrush = new SolidBrush(levelOption.ExtensionBackColor);
@@ -110,7 +110,7 @@ namespace IxvevioFibonacciMoveUp
                 // Each line is drawn only while its Y lies strictly inside the window's client
                 // area.
                 if (num3 > clientRectangle.Y && num3 < clientRectangle.Y + clientRectangle.Height)
-                    ToolView.DrawLineWithRay(gr, ww, firstPointX, num4, maxX, num4, DrawingRayType.NoRay, extensionPen, extensionPen,
+                    ToolView.DrawLineWithRay(gr, ww, firstPointX, num3, maxX, num3, DrawingRayType.NoRay, extensionPen, extensionPen,
                         false, dataCacheTool.PenHalo);
                 if (num4 > clientRectangle.Y && num4 < clientRectangle.Y + clientRectangle.Height)
                     ToolView.DrawLineWithRay(gr, ww, x, num4, maxX, num4, DrawingRayType.NoRay, extensionPen, extensionPen,
@@ -254,8 +254,8 @@ namespace IxvevioFibonacciMoveUp
             bool onlyPointLevel = false)
         {
             base.UpdateScreenPointsALL(ww, cashItemSeries, onlyPointLevel);
-            // With only two points there are no zone anchors to align.
-            if (screenPoints.Length <= 2)
+            // With three points or fewer there are no zone anchors to align.
+            if (screenPoints.Length <= 3)
                 return;
             screenPoints[2][1] = screenPoints[3][1] = screenPoints[1][1];
         }
