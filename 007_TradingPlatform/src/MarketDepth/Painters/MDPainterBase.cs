@@ -21,9 +21,9 @@ internal abstract class MDPainterBase: 난냓, IThemeChanged
     /// <summary>
     /// Scales the edge alpha with the given sizes and then multiplies it by the base colour's own
     /// alpha. A negative max_level_size always gives MinFill. A NaN proportion, such as 0/0, gives
-    /// BeginFill. Otherwise the alpha is BeginFill + 230 * proportion, capped at MinFill. For
-    /// example, a proportion of 0.5 gives 25 + 115 = 140, and with a base alpha of 128 that becomes
-    /// 140 * 128 / 255 ≈ 70.
+    /// BeginFill. Otherwise the alpha is BeginFill + 230 * proportion, capped at MinFill and
+    /// floored at 0. For example, a proportion of 0.5 gives 25 + 115 = 140, and with a base alpha
+    /// of 128 that becomes 140 * 128 / 255 ≈ 70.
     /// </summary>
     protected Color GetFillMDOrderColor(Color a, double order_size, double max_level_size, double offsetPercent)
     {
@@ -51,6 +51,10 @@ internal abstract class MDPainterBase: 난냓, IThemeChanged
             if (alpha > MinFill)
             {
                 alpha = MinFill;
+            }
+            else if (alpha < 0)
+            {
+                alpha = 0;
             }
         }
 
