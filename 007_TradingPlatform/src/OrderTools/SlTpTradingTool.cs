@@ -612,17 +612,17 @@ namespace OrderTools
                             else
                             {
                                 // When dragging the SL marker of a parent that has no stop-loss,
-                                // only an existing take-profit is resent. If neither exists, the
-                                // parameters carry no bracket change.
+                                // a stop-loss is placed at the dropped price if a take-profit
+                                // exists. If neither exists, the parameters carry no bracket change.
                                 if (ParentOrder.TakeProfit != null)
                                 {
-                                    if (ParentOrder.TakeProfit.PriceMeasurement == PriceMeasurement.Absolute)
-                                        orderParameters.TakeProfit = SlTpHolder.CreateTP(sl_tp, PriceMeasurement.Absolute);
+                                    if (ParentOrder.OrderType.SLTPPriceMeasurement != PriceMeasurement.Offset)
+                                        orderParameters.StopLoss = SlTpHolder.CreateSL(sl_tp, PriceMeasurement.Absolute, false);
                                     else
                                     {
                                         var openPrice = ParentOrderPrice;
-                                        double ticks = ParentOrder.Side == Side.Buy ? symbol.CalculateTicks(openPrice, sl_tp) : symbol.CalculateTicks(sl_tp, openPrice);
-                                        orderParameters.TakeProfit = SlTpHolder.CreateTP(ticks, PriceMeasurement.Offset);
+                                        double ticks = ParentOrder.Side == Side.Buy ? symbol.CalculateTicks(sl_tp, openPrice) : symbol.CalculateTicks(openPrice, sl_tp);
+                                        orderParameters.StopLoss = SlTpHolder.CreateSL(ticks, PriceMeasurement.Offset, false);
                                     }
                                 }
 
