@@ -302,7 +302,10 @@ internal abstract class ChartPlatesRendererBase<T> : IThemeChanged, IDisposable 
 				if (bottom < nextRectangle.Bottom)
 				{
 					hasHidden = true;
-					nextPlate.clientRectangle = Rectangle.Empty;
+					for (int j = i + 1; j < Plates.Count; j++)
+					{
+						Plates[j].clientRectangle = Rectangle.Empty;
+					}
 					if (AlignmentMode == ChartPlateRendererAlignmentMode.Horizontal)
 					{
 						moreLabelRect.X = plate.clientRectangle.Right;
