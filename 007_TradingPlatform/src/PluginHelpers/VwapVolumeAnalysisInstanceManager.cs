@@ -15,6 +15,7 @@ namespace PluginHelpers
     internal class VwapVolumeAnalysisInstanceManager : IDisposable
     {
         private CancellationTokenSource cancellationTokenSource;
+        private readonly object syncRoot = new object();
 
         /// <summary>
         /// Maps a VWAP range index to the position of its latest item in the history; a concurrent
@@ -70,19 +71,22 @@ namespace PluginHelpers
 
                     // A cancelled load disposes its history and never subscribes or raises Loaded,
                     // so a stale load cannot replace the newer one.
-                    if (linkedSource.IsCancellationRequested)
+                    lock (syncRoot)
                     {
-                        history.Dispose();
-                        return;
+                        if (linkedSource.IsCancellationRequested)
+                        {
+                            history.Dispose();
+                            return;
+                        }
+
+                        // Subscribing only after the full pass keeps live items from being processed
+                        // before older ones.
+                        history.NewHistoryItem += OnNewHistoryItem;
+                        history.HistoryItemUpdated += OnHistoryItemUpdated;
+
+                        HistoricalData = history;
+                        IsLoadedSuccessfully = true;
                     }
-
-                    // Subscribing only after the full pass keeps live items from being processed
-                    // before older ones.
-                    history.NewHistoryItem += OnNewHistoryItem;
-                    history.HistoryItemUpdated += OnHistoryItemUpdated;
-
-                    HistoricalData = history;
-                    IsLoadedSuccessfully = true;
                     Loaded?.Invoke();
                 }
                 catch (Exception ex)
@@ -100,19 +104,22 @@ namespace PluginHelpers
 
         public void Reset()
         {
-            cancellationTokenSource?.Cancel();
-            cancellationTokenSource = new CancellationTokenSource();
-
-            if (HistoricalData != null)
+            lock (syncRoot)
             {
-                HistoricalData.NewHistoryItem -= OnNewHistoryItem;
-                HistoricalData.HistoryItemUpdated -= OnHistoryItemUpdated;
-                HistoricalData.Dispose();
-                HistoricalData = null;
-            }
+                cancellationTokenSource?.Cancel();
+                cancellationTokenSource = new CancellationTokenSource();
 
-            lastVwapByRangeIndex.Clear();
-            LastVwapItem = null;
+                if (HistoricalData != null)
+                {
+                    HistoricalData.NewHistoryItem -= OnNewHistoryItem;
+                    HistoricalData.HistoryItemUpdated -= OnHistoryItemUpdated;
+                    HistoricalData.Dispose();
+                    HistoricalData = null;
+                }
+
+                lastVwapByRangeIndex.Clear();
+                LastVwapItem = null;
+            }
         }
 
         private void OnNewHistoryItem(object sender, HistoryEventArgs e)
