@@ -69,6 +69,8 @@ namespace QuoteEmulation {
         /// </summary>
         public void RequestQuotes(CountdownEvent waiter) {
             if (waiter != null) _waiters.Enqueue(waiter);
+            // A waiter that comes after loading ended is released at once.
+            if (_loadingFinished) SignalWaiters();
             _loadingAllowed.Set();
         }
 
@@ -96,13 +98,15 @@ namespace QuoteEmulation {
                         if (!NeedUpdateCache) _loadingAllowed.Reset();
                     }
 
-                    // Waiters are released before _loadingFinished is set. A woken consumer can
-                    // still see NeedWaitCache as true until the flag is written.
-                    SignalWaiters();
-
+                    // _loadingFinished is set before waiters are released, so a woken consumer
+                    // already sees NeedWaitCache as false.
                     _loadingFinished = true;
+
+                    SignalWaiters();
                 } catch (Exception ex) {
                     Core.Instance.Loggers.Log(ex);
+                    _loadingFinished = true;
+                    SignalWaiters();
                 }
             }, token, TaskCreationOptions.LongRunning, TaskScheduler.Default);
         }
