@@ -66,4 +66,64 @@ public class ChartTests
         Assert.All(quotes, q => Assert.Equal(2, q.Dom.Bids[0].Size)); // a quarter of 10 is 2.5, rounded down to the lot step
         Assert.Equal(8, quotes.SelectMany(q => q.Dom.Bids.Concat(q.Dom.Asks)).Select(l => l.Id).Distinct().Count());
     }
+
+    private static object Builder(string type, params object[] args) => Activator.CreateInstance(typeof(IChartCommandProcessor).Assembly.GetType(type, true),
+        System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public, null, args, null);
+
+    private static List<QuotesHolder> Build(object builder, string method, HistoryItemBar bar) =>
+        ((IEnumerable<QuotesHolder>)builder.GetType().GetMethod(method).Invoke(builder, [new IHistoryItem[] { bar }])).ToList();
+
+    // The every-price builders walk the bar from Low to High in steps of the ticks per interval (2 ticks of 0.25 here),
+    // so the walk ends at High: the book's asks, the marks and the trades alike.
+    [Fact]
+    public void Every_price_builders_walk_the_whole_bar_in_interval_steps()
+    {
+        var symbol = new MessageSymbol("S2") { VariableTickList = [new VariableTick(0.25)], MinLot = 1, MaxLot = 100, LotStep = 1 };
+        var bar = new HistoryItemBar { TicksLeft = new DateTime(2026, 1, 5, 10, 0, 0, DateTimeKind.Utc).Ticks, Open = 100, High = 101, Low = 100, Close = 101, Volume = 50 };
+
+        var dom = Build(Builder("QuotesBuilders.EveryPriceDomQuotesBuilder", symbol, false, 0.0, 1, EveryPriceInsideBarDirection.Up, 2), "Build", bar);
+        var marks = Build(Builder("QuotesBuilders.EveryPriceMarkQuotesBuilder", symbol, EveryPriceInsideBarDirection.Up, 2), "Build", bar);
+        var trades = Build(Builder("SimulationEnvironmentControls.Models.History.EveryPriceBarQuotesConverter", symbol, EveryPriceInsideBarDirection.Up, 2), "GetQuotes", bar);
+
+        Assert.Equal([100, 100.5, 101], dom.Skip(1).Take(3).Select(q => q.Dom.Asks[0].Price));
+        Assert.Equal([100, 100.5, 101], marks.Skip(1).Take(3).Select(q => q.Mark.Price));
+        Assert.Equal([100, 100.5, 101], trades.Skip(1).Take(3).Select(q => q.Last.Price));
+    }
+
+    // The bid/ask bars' book snapshot is timed at the bid bar, so the replay plays it in its place.
+    [Fact]
+    public void Bid_ask_bars_book_snapshot_is_timed_at_the_bar()
+    {
+        var symbol = new MessageSymbol("S3") { VariableTickList = [new VariableTick(0.5)], MinLot = 1, MaxLot = 100, LotStep = 1 };
+        var time = new DateTime(2026, 1, 5, 10, 0, 0, DateTimeKind.Utc);
+        var bid = new HistoryItemBar { TicksLeft = time.Ticks, Open = 100, High = 100, Low = 100, Close = 100, Volume = 5 };
+        var ask = new HistoryItemBar { TicksLeft = time.Ticks, Open = 100.5, High = 100.5, Low = 100.5, Close = 100.5, Volume = 5 };
+        var builder = Builder("QuotesBuilders.BidAskBarsDomQuotesBuilder", symbol, false, 0.0);
+
+        var quote = Assert.Single((IEnumerable<QuotesHolder>)builder.GetType().GetMethod("Build").Invoke(builder, [new IHistoryItem[] { bid, ask }]));
+
+        Assert.Equal(time, quote.QuoteTime);
+    }
+
+    [Theory]
+    [InlineData("EveryPriceQuoteMaker")]
+    [InlineData("EveryPriceAlternateQuoteMaker")]
+    public void Every_price_quote_makers_walk_the_whole_bar_in_steps_of_the_divider(string maker)
+    {
+        // The history emulator's quote makers are internal; (symbol, needQuoteEveryTick, volumeMultiplier, plus, minus, direction, divider).
+        var symbol = new MessageSymbol("S1") { VariableTickList = [new VariableTick(0.5)], MinLot = 1, MaxLot = 100, LotStep = 1 };
+        var type = typeof(IChartCommandProcessor).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.HistoryEmulator.EveryPriceInsideBar." + maker);
+        var bar = new HistoryItemBar { TicksLeft = new DateTime(2026, 1, 5, 10, 0, 0, DateTimeKind.Utc).Ticks, Open = 100, High = 102, Low = 100, Close = 101, Volume = 50 };
+        List<double> Walk(EveryPriceInsideBarDirection direction)
+        {
+            var quoteMaker = Activator.CreateInstance(type, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public,
+                null, [symbol, false, 1.0, 0, 0, direction, 2], null);
+            var quotes = ((IEnumerable<QuotesHolder>)type.GetMethod("MakeQuotes").Invoke(quoteMaker, [new IHistoryItem[] { bar }])).ToList();
+            return quotes.Skip(1).SkipLast(1).Select(q => q.Dom.Asks[0].Price).ToList(); // between the open and the close quotes
+        }
+
+        // a range of 4 ticks with a divider of 2: 3 steps, 2 ticks apart, from one extreme to the other
+        Assert.Equal([102, 101, 100], Walk(EveryPriceInsideBarDirection.UpDownUp));
+        Assert.Equal([100, 101, 102], Walk(EveryPriceInsideBarDirection.DownUpDown));
+    }
 }

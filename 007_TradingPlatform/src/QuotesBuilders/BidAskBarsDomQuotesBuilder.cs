@@ -32,10 +32,11 @@ namespace QuotesBuilders
             [
               new()
                 {
-                  // QuoteTime is not set here, unlike in the other DOM builders.
                   Dom = new DomWrapper
                   {
                       SymbolId = Symbol.Id,
+                      // QuoteTime is taken from the bid bar, as in the other DOM builders.
+                      QuoteTime = historyItemBar.TimeLeft,
                       Bids =
                       [
                           new()
