@@ -77,9 +77,9 @@ namespace QuotesBuilders
                 case EmulatorBasedHelper.EveryPriceInsideBarDirection.Down:
                     for (var i = 0; i < priceLevels; i++)
                     {
-                        // The ask steps down one tick per level from High, and the bid keeps the
+                        // The ask steps down one interval per level from High, and the bid keeps the
                         // same offset below it.
-                        var price = historyItemBar.High - (i * tickSize);
+                        var price = historyItemBar.High - (i * _ticksPerInterval * tickSize);
 
                         quotes.Add(new QuotesHolder
                         {
@@ -114,8 +114,8 @@ namespace QuotesBuilders
                 case EmulatorBasedHelper.EveryPriceInsideBarDirection.Up:
                     for (var i = 0; i < priceLevels; i++)
                     {
-                        // The ask steps up one tick per level from Low.
-                        var price = historyItemBar.Low + (i * tickSize);
+                        // The ask steps up one interval per level from Low.
+                        var price = historyItemBar.Low + (i * _ticksPerInterval * tickSize);
 
                         quotes.Add(new QuotesHolder
                         {
