@@ -56,9 +56,8 @@ namespace QuotesBuilders
 
             switch (effectivePriceDirection)
             {
-                // The walk steps by a single tickSize while the level count was divided by
-                // _ticksPerInterval, so with an interval above one it covers only part of the
-                // range.
+                // The walk steps by tickSize * _ticksPerInterval, matching how the level count was
+                // divided by _ticksPerInterval, so it spans the whole range.
                 case EmulatorBasedHelper.EveryPriceInsideBarDirection.Down:
                     for (var i = 0; i < priceLevels; i++)
                     {
@@ -66,7 +65,7 @@ namespace QuotesBuilders
                         {
                             Mark = new TradingPlatform.BusinessLayer.Mark(Symbol.Id,
                                 historyItemBar.TimeLeft.AddTicks(i + 1),
-                                historyItemBar.High - (i * tickSize),
+                                historyItemBar.High - (i * tickSize * _ticksPerInterval),
                                 portionOfVolume)
                         });
                     }
@@ -80,7 +79,7 @@ namespace QuotesBuilders
                         {
                             Mark = new TradingPlatform.BusinessLayer.Mark(Symbol.Id,
                                 historyItemBar.TimeLeft.AddTicks(i + 1),
-                                historyItemBar.Low + (i * tickSize),
+                                historyItemBar.Low + (i * tickSize * _ticksPerInterval),
                                 portionOfVolume)
                         });
                     }
