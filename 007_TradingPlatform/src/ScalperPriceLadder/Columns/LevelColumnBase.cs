@@ -179,7 +179,7 @@ internal abstract class LevelColumnBase : ScalperColumnBase, IScalperColumnBase
 
             // Zero or missing levels get no bar, border or text, and they don't widen the text
             // width measure.
-            if (data == 0)
+            if (data == 0 || double.IsNaN(data))
             {
                 continue;
             }
@@ -194,7 +194,8 @@ internal abstract class LevelColumnBase : ScalperColumnBase, IScalperColumnBase
 
             Brush cellBrushFromResource = null;
             // Casts to SolidBrush, so GetForeBrush must return a solid brush or this throws.
-            var textBaseColor = new ColorResource(((SolidBrush)this.GetForeBrush(i)).Color);
+            using var rowTextColor = new ColorResource(((SolidBrush)this.GetForeBrush(i)).Color);
+            var textBaseColor = rowTextColor;
             // A level counts as changed only on the last trade row and only if its cached entry
             // flags this column's level type.
             var amountChanged = isLastTradeItem && this.EmulatorBasedHelper.RecentCumulativeLevelsCache.TryGetEntry(item.Price, out var entity) && entity.ChangedLevels.HasFlag(this.LevelType);
