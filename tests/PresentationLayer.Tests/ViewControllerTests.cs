@@ -40,4 +40,18 @@ public class ViewControllerTests
         setting.Value = 7;
         Assert.Equal(7m, numeric.Value);
     }
+
+    // A symbol list's editor shows a row for each entry, also for one with no symbol chosen yet (which it can then edit or remove).
+    [Fact]
+    public void Symbol_list_editor_shows_a_row_for_an_entry_without_a_symbol()
+    {
+        var list = new SettingItemList("Symbols", new List<SettingItem> { new SettingItemSymbol("S1", TestMarket.AddSymbol("SLE")), new SettingItemSymbol("S2") });
+        var type = typeof(SettingItemViewController).Assembly.GetType("SettingListViewControllers.SymbolListSettingItemViewController", true);
+        var editor = (ViewController)Activator.CreateInstance(type, [new FakeHtml(), list, null]);
+
+        editor.Populate();
+
+        var rows = (System.Collections.ICollection)type.BaseType.GetField("items", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).GetValue(editor);
+        Assert.Equal(2, rows.Count);
+    }
 }

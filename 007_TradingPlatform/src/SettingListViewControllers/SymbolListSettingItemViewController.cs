@@ -14,10 +14,10 @@ namespace SettingListViewControllers {
             // The rows are rebuilt from the list on every populate.
             ClearItems();
 
-            // Only entries that are SettingItemSymbol with a Symbol value are shown, so entries
-            // with no symbol chosen get no row after a repopulate.
+            // Every entry that is a SettingItemSymbol is shown, including entries with no symbol
+            // chosen yet.
             foreach (TradingPlatform.BusinessLayer.SettingItem? item in settingItemList.Value as System.Collections.Generic.IList<TradingPlatform.BusinessLayer.SettingItem>)
-                if (item is TradingPlatform.BusinessLayer.SettingItemSymbol symbolItem && symbolItem.Value is TradingPlatform.BusinessLayer.Symbol) {
+                if (item is TradingPlatform.BusinessLayer.SettingItemSymbol symbolItem) {
                     SettingViewControllers.SymbolItemViewController controller = new(BindedObject, symbolItem, itemsContainerId);
                     AddItem(controller);
                 }
