@@ -53,7 +53,7 @@ namespace SimulationEnvironmentControls.Models.History
                     {
                         quotes.Add(new EmulatorBasedHelper.QuotesHolder()
                         {
-                            Last = new Last(symbol.Id, (double)(barItem.High - i * step), volume, barItem.TimeLeft.AddTicks(i + 1))
+                            Last = new Last(symbol.Id, (double)(barItem.High - i * step * tickSizeStep), volume, barItem.TimeLeft.AddTicks(i + 1))
                         });
                     }
                     break;
@@ -62,7 +62,7 @@ namespace SimulationEnvironmentControls.Models.History
                     {
                         quotes.Add(new EmulatorBasedHelper.QuotesHolder()
                         {
-                            Last = new Last(symbol.Id, (double)(barItem.Low + i * step), volume, barItem.TimeLeft.AddTicks(i + 1))
+                            Last = new Last(symbol.Id, (double)(barItem.Low + i * step * tickSizeStep), volume, barItem.TimeLeft.AddTicks(i + 1))
                         });
                     }
                     break;
