@@ -121,7 +121,7 @@ namespace SimulationEnvironmentControls.Models
                             Relation = new SettingItemRelationVisibility(new Dictionary<string, IEnumerable<object>>
                                 {
                                     { SettingGroup + Local.EnableGeneration, new object[] {qgenerationModes[2]}},
-                                    { Local.Period, new object[] {Period.TICK1}}
+                                    { SettingGroup + Local.Period, new object[] {Period.TICK1}}
                                 })
                             {
                                 // With All, every listed condition must hold: custom mode and a
@@ -139,7 +139,7 @@ namespace SimulationEnvironmentControls.Models
                             Relation = new SettingItemRelationVisibility(new Dictionary<string, IEnumerable<object>>
                                 {
                                     { SettingGroup + Local.EnableGeneration, new object[] {qgenerationModes[2]}},
-                                    { Local.Period, new object[] {Period.TICK1}},
+                                    { SettingGroup + Local.Period, new object[] {Period.TICK1}},
                                     { SettingGroup + Local.AggregateTrades, new object[] { true} }
                                 })
                             {
