@@ -670,9 +670,9 @@ namespace StackedImbalance
 				if(settings.TryGetValue(Strings.MaxZonesCount, out item))
 				{
 					int max = (int)item.Value;
-					// MaxZonesCount is taken only when the user changed it by hand. A different
-					// value from any other source is ignored.
-					if (MaxZonesCount != max && item.ValueChangingReason == SettingItemValueChangingReason.Manual)
+					// MaxZonesCount is taken whenever the incoming value differs, whatever the
+					// reason for the change.
+					if (MaxZonesCount != max)
 					{
 						MaxZonesCount = max;
 						updateNeeded = true;
