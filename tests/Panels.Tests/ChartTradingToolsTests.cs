@@ -341,4 +341,21 @@ public class ChartTradingToolsTests
         Assert.True(placed.Price > 100.5);
         entry.Dispose();
     });
+
+    // With the profit/loss colouring, a position whose symbol has no price yet (so no P/L) takes the loss colours.
+    [Fact]
+    public void A_position_without_a_price_takes_the_loss_colours() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, vendor, _) = TradingChart("CTP5");
+        string id = vendor.OpenPosition("CTP5", Side.Buy, 99.5);
+        Wait(() => Tool(chart, id) != null);
+        Assert.Null(Core.Instance.Positions.First(p => p.Id == id).GrossPnL);
+        var controller = typeof(TradingToolViewBase).GetField("tradingObjectController", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(Tool(chart, id))!;
+        var style = controller.GetType().GetField("positionStyle", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(controller)!;
+        style.GetType().GetProperty("ColoringScheme")!.SetValue(style, ColoringScheme.PnL);
+
+        var pen = controller.GetType().GetMethod("GetPriceLinePen")!.Invoke(controller, null);
+
+        Assert.Same(style.GetType().GetProperty("LossPriceLinePen", BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance)!.GetValue(style), pen);
+    });
 }

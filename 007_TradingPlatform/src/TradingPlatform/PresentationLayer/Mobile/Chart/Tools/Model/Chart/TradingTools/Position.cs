@@ -231,9 +231,9 @@ namespace TradingPlatform.PresentationLayer.Mobile.Chart.Tools.Model.Chart.Tradi
             {
                 return base.PriceScaleMarkerBrush();
             }
-            // The colour follows gross profit or loss, and zero counts as a loss. This needs
-            // GrossPnL to be non-null whenever the scheme is not Single.
-            return (position.GrossPnL.Value > 0) ? styleSettings.ProfitPriceScaleMarkerBrush : styleSettings.LossPriceScaleMarkerBrush;
+            // The colour follows gross profit or loss, and zero counts as a loss. A missing
+            // GrossPnL also counts as a loss.
+            return (position.GrossPnL?.Value > 0) ? styleSettings.ProfitPriceScaleMarkerBrush : styleSettings.LossPriceScaleMarkerBrush;
         }
 
         public override SolidBrush PriceScaleMarkerFontBrush()
@@ -242,7 +242,7 @@ namespace TradingPlatform.PresentationLayer.Mobile.Chart.Tools.Model.Chart.Tradi
             {
                 return base.PriceScaleMarkerFontBrush();
             }
-            return (position.GrossPnL.Value > 0) ? styleSettings.ProfitPriceScaleMarkerFontBrush : styleSettings.LossPriceScaleMarkerFontBrush;
+            return (position.GrossPnL?.Value > 0) ? styleSettings.ProfitPriceScaleMarkerFontBrush : styleSettings.LossPriceScaleMarkerFontBrush;
         }
 
         /// <summary>

@@ -202,7 +202,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 			if (positionStyle.ColoringScheme == default)
 				return base.GetPriceLinePen();
 
-			if (!(Position.GrossPnL.Value > 0.0))
+			if (!(Position.GrossPnL?.Value > 0.0))
 				return positionStyle.LossPriceLinePen;
 
 			return positionStyle.ProfitPriceLinePen;
@@ -224,10 +224,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 			{
 				// A gross result of exactly zero falls into the loss colours, matching the price
 				// line pen.
-				plateStyle = Position.GrossPnL.Value > 0.0 ? positionStyle.ProfitPlateStyle : positionStyle.LossPlateStyle;
-				plateHoverStyle = Position.GrossPnL.Value > 0.0 ? positionStyle.ProfitPlateHoverStyle : positionStyle.LossPlateHoverStyle;
-				textBrush = Position.GrossPnL.Value > 0.0 ? positionStyle.ProfitPlateTextStyle.Brush : positionStyle.LossPlateTextStyle.Brush;
-				textHoverBrush = Position.GrossPnL.Value > 0.0 ? positionStyle.ProfitPlateTextHoverStyle.Brush : positionStyle.LossPlateTextHoverStyle.Brush;
+				plateStyle = Position.GrossPnL?.Value > 0.0 ? positionStyle.ProfitPlateStyle : positionStyle.LossPlateStyle;
+				plateHoverStyle = Position.GrossPnL?.Value > 0.0 ? positionStyle.ProfitPlateHoverStyle : positionStyle.LossPlateHoverStyle;
+				textBrush = Position.GrossPnL?.Value > 0.0 ? positionStyle.ProfitPlateTextStyle.Brush : positionStyle.LossPlateTextStyle.Brush;
+				textHoverBrush = Position.GrossPnL?.Value > 0.0 ? positionStyle.ProfitPlateTextHoverStyle.Brush : positionStyle.LossPlateTextHoverStyle.Brush;
 			}
 
             int left = Location.X;
