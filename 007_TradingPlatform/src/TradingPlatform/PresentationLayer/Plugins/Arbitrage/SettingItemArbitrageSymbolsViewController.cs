@@ -224,9 +224,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
             arbitrageSymbolsSettingItem.AddedSymbol = null;
 
             var validSymbol = symbolViewControllers.Where(item => item.IsValid().State == ValidateState.Success);
-            // When the edited row is the first valid one, units and precision are refreshed from
-            // its new symbol.
-            if ((validSymbol.Count() > 0 ? validSymbol.FirstOrDefault() : null) == symbol)
+            // When the edited row is the first valid one, or the first valid row changed, units and
+            // precision are refreshed from the current first valid row.
+            var firstValidSymbol = validSymbol.Count() > 0 ? validSymbol.FirstOrDefault() : null;
+            if (firstValidSymbol == symbol || !ReferenceEquals(firstValidSymbol?.ArbitrageSymbol, firstArbitrageSymbol))
                 UpdateFirstSymbol();
 
             // This is the valid list as it stood before this edit, read before Value is replaced
@@ -236,10 +237,13 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
 
             arbitrageSymbolsSettingItem.Value = validSymbol.Select(item => item.ArbitrageSymbol).ToList();
 
-            // A change in valid count means the row just became valid and counts as added;
-            // otherwise it is a modification. For example, 2 before and 3 now marks it added.
-            if (previousValidSymbolsCount != validSymbol.Count())
+            // A higher valid count means the row just became valid and counts as added; a lower one
+            // means it became invalid and counts as removed; otherwise it is a modification. For
+            // example, 2 before and 3 now marks it added.
+            if (previousValidSymbolsCount < validSymbol.Count())
                 arbitrageSymbolsSettingItem.AddedSymbol = symbol.ArbitrageSymbol;
+            else if (previousValidSymbolsCount > validSymbol.Count())
+                arbitrageSymbolsSettingItem.RemovedSymbol = symbol.ArbitrageSymbol;
             else
                 arbitrageSymbolsSettingItem.ModifiedSymbol = symbol.ArbitrageSymbol;
 
