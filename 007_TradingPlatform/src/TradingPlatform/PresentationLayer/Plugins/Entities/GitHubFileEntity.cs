@@ -182,7 +182,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Entities
                 }
                 else
                 {
-                    var createRequest = new CreateFileRequest(_commitMessage, sb);
+                    var createRequest = new CreateFileRequest(_commitMessage, sb, _branch);
                     var createTask = client.Repository.Content.CreateFile(_owner, _repository, _filePath, createRequest);
                     createTask.GetAwaiter().GetResult();
                 }
