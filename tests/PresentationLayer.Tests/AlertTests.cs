@@ -171,4 +171,15 @@ public class AlertTests
         Assert.Equal("/hook/", path);
         Assert.StartsWith("alert on ", body);
     }
+
+    // A cross compares the operands' previous values with each other, then their current ones: a line that stays above
+    // (or below) a rising (or falling) other line has crossed nothing.
+    [Fact]
+    public void A_cross_is_found_only_where_the_operands_change_sides()
+    {
+        Assert.False(ExpressionOperandCondition.CrossAbove.Check<double>((1, 3), (0, 2.5)));
+        Assert.True(ExpressionOperandCondition.CrossAbove.Check<double>((1, 3), (2, 2.5)));
+        Assert.False(ExpressionOperandCondition.CrossBelow.Check<double>((3, 1), (4, 2)));
+        Assert.True(ExpressionOperandCondition.CrossBelow.Check<double>((3, 1), (2, 2)));
+    }
 }

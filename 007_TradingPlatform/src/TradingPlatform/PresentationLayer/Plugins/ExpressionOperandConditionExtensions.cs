@@ -33,8 +33,8 @@ public static class ExpressionOperandConditionExtensions
             ExpressionOperandCondition.Contains when value1.Current is string str1 && value2.Current is string str2 => str1.Contains(str2),
             ExpressionOperandCondition.NotContains when value1.Current is string str1 && value2.Current is string str2 => !str1.Contains(str2),
             ExpressionOperandCondition.Cross => value1.Previous.CompareTo(value2.Previous) != value1.Current.CompareTo(value2.Current),
-            ExpressionOperandCondition.CrossBelow => value1.Previous.CompareTo(value2.Current) >= 0 && value1.Current.CompareTo(value2.Current) < 0,
-            ExpressionOperandCondition.CrossAbove => value1.Previous.CompareTo(value2.Current) <= 0 && value1.Current.CompareTo(value2.Current) > 0,
+            ExpressionOperandCondition.CrossBelow => value1.Previous.CompareTo(value2.Previous) >= 0 && value1.Current.CompareTo(value2.Current) < 0,
+            ExpressionOperandCondition.CrossAbove => value1.Previous.CompareTo(value2.Previous) <= 0 && value1.Current.CompareTo(value2.Current) > 0,
             _ => throw new NotSupportedException()
         };
     }
