@@ -50,4 +50,17 @@ public class LadderTests
 
         Assert.Equal(2, fired); // on the 3rd and 6th trade
     }
+
+    // A value the formatter can't round (infinite, or past the decimal's range) gives the text NaN gives.
+    [Fact]
+    public void Values_out_of_range_format_as_NaN_does()
+    {
+        var formatter = new TradingPlatform.PresentationLayer.Plugins.FormattedValueProvider();
+
+        string empty = formatter.FormatValue(double.NaN);
+
+        Assert.Equal(empty, formatter.FormatValue(double.PositiveInfinity));
+        Assert.Equal(empty, formatter.FormatValue(-1e30));
+        Assert.Equal("1.5", formatter.FormatValue(1.5));
+    }
 }

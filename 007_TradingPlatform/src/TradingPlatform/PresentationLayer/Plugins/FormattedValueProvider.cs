@@ -97,8 +97,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
         /// <inheritdoc />
         public string FormatValue(double value)
         {
-            // NaN is mapped to an empty string here, before any rounding or cast to decimal.
-            if (double.IsNaN(value))
+            // NaN and infinity are mapped to an empty string here, before any rounding or cast to decimal.
+            if (double.IsNaN(value) || double.IsInfinity(value))
             {
                 return G.Empty;
             }
@@ -318,6 +318,11 @@ namespace TradingPlatform.PresentationLayer.Plugins
 
         private static string FormatValue(double value, int precision, bool includeTrailingZeros = false)
         {
+            if (Math.Abs(value) >= (double)decimal.MaxValue)
+            {
+                return G.Empty;
+            }
+
             if (includeTrailingZeros)
             {
                 if (!FORMATTERS.TryGetValue(precision, out var formatter))
