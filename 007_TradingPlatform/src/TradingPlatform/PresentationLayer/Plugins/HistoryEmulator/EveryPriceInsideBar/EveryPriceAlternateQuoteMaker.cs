@@ -77,11 +77,11 @@ internal sealed class EveryPriceAlternateQuoteMaker : QuoteMaker
 		switch (direction)
 		{
 		case EveryPriceInsideBarDirection.UpDownUp:
-			// Steps one tick each from High downward; a divider above one shortens the walk
-			// instead of widening the stride.
+			// Steps divider ticks each from High downward, so a divider above one widens the
+			// stride and the walk still spans the bar's range.
 			for (int j = 0; j < num; j++)
 			{
-				double value = item.High - (double)j * tickSize;
+				double value = item.High - (double)j * tickSize * (double)divider;
 				list.Add(new QuotesHolder
 				{
 					Dom = new DomWrapper
@@ -111,10 +111,10 @@ internal sealed class EveryPriceAlternateQuoteMaker : QuoteMaker
 			}
 			break;
 		case EveryPriceInsideBarDirection.DownUpDown:
-			// Steps one tick each from Low upward, mirroring the downward case.
+			// Steps divider ticks each from Low upward, mirroring the downward case.
 			for (int i = 0; i < num; i++)
 			{
-				double value2 = item.Low + (double)i * tickSize;
+				double value2 = item.Low + (double)i * tickSize * (double)divider;
 				list.Add(new QuotesHolder
 				{
 					Dom = new DomWrapper
