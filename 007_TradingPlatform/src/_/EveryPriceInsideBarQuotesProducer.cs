@@ -110,8 +110,8 @@ namespace 냣
                 }
             });
 
-            // Each intermediate quote moves the price by exactly one tick; the factor only
-            // shortens the count.
+            // Each intermediate quote moves the price by quotesCountFactor ticks, so the walk spans
+            // the bar's range.
             double firstBarPrice;
             double firstBarQuotesStep;
             double secondBarPrice;
@@ -121,11 +121,11 @@ namespace 냣
             {
                 case EveryPriceInsideBarDirection.Down:
                     firstBarPrice = firstBar.High;
-                    firstBarQuotesStep = -minimalPriceStep;
+                    firstBarQuotesStep = -minimalPriceStep * this.quotesCountFactor;
                     break;
                 case EveryPriceInsideBarDirection.Up:
                     firstBarPrice = firstBar.Low;
-                    firstBarQuotesStep = minimalPriceStep;
+                    firstBarQuotesStep = minimalPriceStep * this.quotesCountFactor;
                     break;
                 default:
                     firstBarPrice = 0;
@@ -137,11 +137,11 @@ namespace 냣
             {
                 case EveryPriceInsideBarDirection.Down:
                     secondBarPrice = secondBar.High;
-                    secondBarQuotesStep = -minimalPriceStep;
+                    secondBarQuotesStep = -minimalPriceStep * this.quotesCountFactor;
                     break;
                 case EveryPriceInsideBarDirection.Up:
                     secondBarPrice = secondBar.Low;
-                    secondBarQuotesStep = minimalPriceStep;
+                    secondBarQuotesStep = minimalPriceStep * this.quotesCountFactor;
                     break;
                 default:
                     secondBarPrice = 0;

@@ -96,7 +96,7 @@ namespace 냣
                     {
                         // The price is computed from the index rather than accumulated, so i = 0
                         // is exactly at High and rounding does not build up.
-                        double quoteStep = bar.High - i * minimalPriceStep;
+                        double quoteStep = bar.High - i * this.quotesCountFactor * minimalPriceStep;
                         result.Add(new QuotesHolder
                         {
                             Dom = new DomWrapper
@@ -128,8 +128,8 @@ namespace 냣
                 case EveryPriceInsideBarDirection.Up:
                     for (int i = 0; i < quotesCount; i++)
                     {
-                        // i = 0 is exactly at Low, and the price rises one tick per quote.
-                        double quoteStep = bar.Low + i * minimalPriceStep;
+                        // i = 0 is exactly at Low, and the price rises quotesCountFactor ticks per quote.
+                        double quoteStep = bar.Low + i * this.quotesCountFactor * minimalPriceStep;
                         result.Add(new QuotesHolder
                         {
                             Dom = new DomWrapper

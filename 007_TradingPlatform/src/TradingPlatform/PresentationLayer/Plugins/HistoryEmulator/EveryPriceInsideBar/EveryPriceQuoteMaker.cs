@@ -80,11 +80,11 @@ internal sealed class EveryPriceQuoteMaker : QuoteMaker
 		switch (direction)
 		{
 		case EveryPriceInsideBarDirection.UpDownUp:
-			// Walks down from High one tick per step, so with a divider above one the sweep covers
-			// only the upper part of the range rather than skipping prices.
+			// Walks down from High divider ticks per step, so with a divider above one the sweep
+			// skips prices but still spans the range.
 			for (int j = 0; j < num; j++)
 			{
-				double value = item.High - (double)j * tickSize;
+				double value = item.High - (double)j * (double)divider * tickSize;
 				// Each step is one time tick after the previous one so quotes keep a strict order
 				// within the bar.
 				list.Add(new QuotesHolder
@@ -116,10 +116,10 @@ internal sealed class EveryPriceQuoteMaker : QuoteMaker
 			}
 			break;
 		case EveryPriceInsideBarDirection.DownUpDown:
-			// Walks up from Low one tick per step, mirroring the downward sweep.
+			// Walks up from Low divider ticks per step, mirroring the downward sweep.
 			for (int i = 0; i < num; i++)
 			{
-				double value2 = item.Low + (double)i * tickSize;
+				double value2 = item.Low + (double)i * (double)divider * tickSize;
 				list.Add(new QuotesHolder
 				{
 					Dom = new DomWrapper
