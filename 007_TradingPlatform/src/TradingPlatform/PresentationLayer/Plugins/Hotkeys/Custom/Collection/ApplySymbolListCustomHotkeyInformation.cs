@@ -54,9 +54,11 @@ public sealed class ApplySymbolListCustomHotkeyInformation : CustomHotkeyInforma
     {
         XElement element = base.ToXElement();
 
-        if (SelectedSymbolList != null)
+        string listName = SelectedSymbolList?.Name ?? _symbolListName;
+
+        if (!string.IsNullOrEmpty(listName))
         {
-            element.Add(new XElement(nameof(SelectedSymbolList), SelectedSymbolList.Name));
+            element.Add(new XElement(nameof(SelectedSymbolList), listName));
         }
 
         return element;

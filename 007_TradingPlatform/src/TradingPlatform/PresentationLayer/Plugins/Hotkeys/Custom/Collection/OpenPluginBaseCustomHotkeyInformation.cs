@@ -55,9 +55,11 @@ public abstract class OpenPluginBaseCustomHotkeyInformation : CustomHotkeyInform
     {
         XElement element = base.ToXElement();
 
-        if (SelectedPlugin != null)
+        string pluginName = SelectedPlugin?.Name ?? _pluginName;
+
+        if (!string.IsNullOrEmpty(pluginName))
         {
-            element.Add(new XElement(nameof(SelectedPlugin), SelectedPlugin.Name));
+            element.Add(new XElement(nameof(SelectedPlugin), pluginName));
         }
 
         return element;
