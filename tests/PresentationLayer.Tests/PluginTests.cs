@@ -45,6 +45,18 @@ public class DepthPlugin : Plugin
     }
 }
 
+/// <summary>A panel type of the test with row alerts (as a table panel has).</summary>
+public class AlertsPlugin : Plugin
+{
+    public AlertsPlugin()
+    {
+        this.AllowCustomTitle = false;
+        this.TableAlertsData = [new AlertData { Name = "Spike" }];
+    }
+
+    public List<AlertData> Alerts => this.TableAlertsData;
+}
+
 public class PluginTests
 {
     [Fact]
@@ -75,5 +87,26 @@ public class PluginTests
         {
             File.Delete(path);
         }
+    }
+
+    // (The copy itself goes through the alert's XML under a hidden element name, a marker here, so only where the
+    // buttons leave the alert is checked.)
+    [Fact]
+    public void TheCopyButtonOfAnAlertLeavesItInPlaceAndTheRemoveButtonMarksItForRemoval()
+    {
+        var plugin = new AlertsPlugin();
+        IEnumerable<SettingItem> All(IEnumerable<SettingItem> items)
+            => items.SelectMany(i => i.Value is IList<SettingItem> children ? All(children).Prepend(i) : [i]);
+        var group = Assert.Single(All(plugin.Settings).OfType<SettingItemAlert>()).VisualGroup;
+        var (copy, remove) = group.FirstActionInfo.IconType == IconType.Copy
+            ? (group.FirstActionInfo, group.SecondActionInfo) : (group.SecondActionInfo, group.FirstActionInfo);
+        Assert.Equal(IconType.Copy, copy.IconType);
+        Assert.Equal(loc.Provider.PanelSettingsPluginRemoveAlertTooltip, remove.Tooltip);
+
+        copy.Action(copy);
+        Assert.False(plugin.Alerts[0].ToRemove);
+
+        remove.Action(remove);
+        Assert.True(plugin.Alerts[0].ToRemove);
     }
 }

@@ -71,7 +71,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
                             {
                                 VisualGroup = new SettingItemVisualGroup(loc._(alert.Name), 0, visualGroup)
                                 {
-                                    FirstActionInfo = new GroupActionInfo(this.DuplicateAlertImpl)
+                                    FirstActionInfo = new GroupActionInfo(this.RemoveAlertImpl)
                                     {
                                         Tag = alert.ID,
                                         IconType = IconType.Document,
@@ -79,7 +79,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
                                         Marker = r_plugin.ID,
                                         Tooltip = loc._(loc.Provider.PanelSettingsPluginRemoveAlertTooltip)
                                     },
-                                    SecondActionInfo = new GroupActionInfo(this.RemoveAlertImpl)
+                                    SecondActionInfo = new GroupActionInfo(this.DuplicateAlertImpl)
                                     {
                                         Tag = alert.ID,
                                         IconType = IconType.Copy,
