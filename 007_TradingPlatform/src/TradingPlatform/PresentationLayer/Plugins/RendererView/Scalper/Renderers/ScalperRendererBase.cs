@@ -293,7 +293,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.RendererView.Scalper.Rendere
                         cellRect = Rectangle.Empty;
                         break;
                 }
-                if (this.InitialColorMode == RendererView.Scalper.InitialColorMode.ValueVisualisation)
+                if (this.InitialColorMode == RendererView.Scalper.InitialColorMode.ValueVisualisation && cellBrush != null)
                 {
                     // Value visualisation keeps only the RGB of the configured colour and swaps in
                     // a new alpha, so the cell brush passed here must be a SolidBrush for the cast
