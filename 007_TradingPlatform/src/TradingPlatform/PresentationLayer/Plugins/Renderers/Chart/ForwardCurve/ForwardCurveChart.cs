@@ -315,11 +315,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
                 for (int i = 0; i < 0xa; i++) {
                     bool flag = false;
                     if (priceSeries.Count > i) {
-                        // Reads the plate's Visible and Hidden flags as they were before this
-                        // call; Hidden is refreshed further down in the same pass. The fair-price
+                        // Reads the plate's Visible flag only; this slot has a series, so its plate
+                        // is unhidden further down in the same pass. The fair-price
                         // and historical lines reuse this flag, so they never show without their
                         // price line.
-                        flag = this.platesRenderer.Items[i].Visible && !this.platesRenderer.Items[i].Hidden;
+                        flag = this.platesRenderer.Items[i].Visible;
                         this.priceRenderers[i].Series = priceSeries[i];
                         this.priceRenderers[i].Visible = flag;
                     }
