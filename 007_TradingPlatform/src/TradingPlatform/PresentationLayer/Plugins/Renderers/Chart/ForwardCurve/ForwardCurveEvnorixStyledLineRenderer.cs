@@ -126,6 +126,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
 					gr.DrawLines(pen, list.ToArray());
 					if (DrawCircles)
 					{
+						using SolidBrush pointBrush = new SolidBrush(this.pen.Color);
 						for (int j = 0; j < list.Count; j++)
 						{
 							// Editable points get a larger two-tone handle (16 px outer, 8 px
@@ -133,7 +134,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
 							// shape.
 							if (list2[j].AllowModifying && !base.ReadOnly)
 							{
-								SolidBrush solidBrush = new SolidBrush(this.pen.Color);
+								SolidBrush solidBrush = pointBrush;
 								if (list2[j].IsModifyingNow || object.ReferenceEquals(hoveringItem, list2[j]))
 								{
 									solidBrush = this.hoverBrush;
@@ -143,7 +144,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
 							}
 							else
 							{
-								SolidBrush solidBrush2 = new SolidBrush(this.pen.Color);
+								SolidBrush solidBrush2 = pointBrush;
 								if (object.ReferenceEquals(hoveringItem, list2[j]))
 								{
 									solidBrush2 = this.hoverBrush;
@@ -158,7 +159,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
 									break;
 								case ForwardCurveEvnorixStyledLineRendererCircleType.Cross:
 								{
-									Pen pen = new Pen(solidBrush2, 2f);
+									using Pen pen = new Pen(solidBrush2, 2f);
 									gr.DrawLine(pen, list[j].X - 4f, list[j].Y - 4f, list[j].X + 4f, list[j].Y + 4f);
 									gr.DrawLine(pen, list[j].X - 4f, list[j].Y + 4f, list[j].X + 4f, list[j].Y - 4f);
 									break;
