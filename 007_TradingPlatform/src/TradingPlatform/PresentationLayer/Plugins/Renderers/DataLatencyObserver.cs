@@ -257,12 +257,14 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers {
         }
 
         private void onTimerTick(object state) {
-            if (this.CurrentSymbol is null) {
+            var symbol = this.CurrentSymbol;
+            if (symbol is null) {
                 return;
             }
 
             // Without a connection there is nothing to diagnose.
-            if (this.CurrentSymbol.Connection is null) {
+            var connection = symbol.Connection;
+            if (connection is null) {
                 return;
             }
 
@@ -270,24 +272,24 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers {
                 // The threshold here is a fixed 1000 ms, independent of DataLatencyLimitMs.
                 // DataLatency holds the value from the last received tick.
                 if (this.DataLatency.TotalMilliseconds >= 1000) {
-                    TimeSpan? pingTime = this.CurrentSymbol.Connection.PingTime;
+                    TimeSpan? pingTime = connection.PingTime;
                     // A missing ping or round-trip time is logged as placeholder text rather than
                     // a number.
                     string pingTimeMsg = pingTime.HasValue
                         ? $"{(int)pingTime.Value.TotalMilliseconds}{g.qf.냝()}{loc._("ms", null, g.qf.난냪())}"
                         : g.qf.낒낤();
-                    TimeSpan? roundTripTime = this.CurrentSymbol.Connection.RoundTripTime;
+                    TimeSpan? roundTripTime = connection.RoundTripTime;
                     string avgRoundTripTimeMsg = roundTripTime.HasValue
                         ? $"{(int)roundTripTime.Value.TotalMilliseconds}{g.qf.냝()}{loc._("ms", null, g.qf.난냪())}"
                         : g.qf.낒낤();
-                    string totalSubscriptions = $"{this.CurrentSymbol.Connection.TotalSubscriptionsCount}";
+                    string totalSubscriptions = $"{connection.TotalSubscriptionsCount}";
 
-                    var message = $"{"Messages in Queue: "}{this.CurrentSymbol.Connection.MessagesQueueDepth}" +
+                    var message = $"{"Messages in Queue: "}{connection.MessagesQueueDepth}" +
                                   $". Ping time: {pingTimeMsg}" +
                                   $". Avg. Round Trip Time: {avgRoundTripTimeMsg}" +
                                   $". Subscriptions: {totalSubscriptions}";
 
-                    TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(this.CurrentSymbol.Connection.Name + " | connection latency to " + this.currentSymbol.Name + " currently is " + this.formatMessage(), message, LoggingLevel.Verbose, this.CurrentSymbol.Connection.Name);
+                    TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(connection.Name + " | connection latency to " + symbol.Name + " currently is " + this.formatMessage(), message, LoggingLevel.Verbose, connection.Name);
                 }
             }
         }
