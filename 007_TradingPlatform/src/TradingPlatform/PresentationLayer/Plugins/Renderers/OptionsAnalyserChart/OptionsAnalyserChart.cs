@@ -441,6 +441,11 @@ public class OptionsAnalyserChart : XYAxlesChart
 		// over totals of 100..120 becomes 100..120.
 		window.FminFloatX = Math.Max(window.FminFloatX, window.FminXTotal);
 		window.FmaxFloatX = Math.Min(window.FmaxFloatX, window.FmaxXTotal);
+		if (window.FminFloatX > window.FmaxFloatX)
+		{
+			window.FminFloatX = window.FminXTotal;
+			window.FmaxFloatX = window.FmaxXTotal;
+		}
 	}
 
 	/// <summary>
@@ -618,7 +623,7 @@ public class OptionsAnalyserChart : XYAxlesChart
 		int num = precision;
 		double dataY = window.PointsConverter.GetDataY(window.ClientRectangle.Bottom);
 		double dataY2 = window.PointsConverter.GetDataY(window.ClientRectangle.Y);
-		if ((dataY != 0.0 && Math.Round(dataY, precision - 1) == 0.0) || (dataY2 != 0.0 && Math.Round(dataY2, precision - 1) == 0.0))
+		if ((dataY != 0.0 && Math.Round(dataY, Math.Max(precision - 1, 0)) == 0.0) || (dataY2 != 0.0 && Math.Round(dataY2, Math.Max(precision - 1, 0)) == 0.0))
 		{
 			precision = Math.Max(((dataY != 0.0) ? Math.Abs((int)Math.Log10(Math.Abs(dataY))) : precision), ((dataY2 != 0.0) ? Math.Abs((int)Math.Log10(Math.Abs(dataY2))) : precision)) + 2;
 		}
