@@ -187,9 +187,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolatilitySmileCha
             window.FminXTotal = minX.GetValueOrDefault();
             window.FmaxXTotal = maxX.GetValueOrDefault();
 
-            // A collapsed visible range, for example before any data or zoom, is widened to the
-            // whole data range.
-            if (window.FminFloatX == window.FmaxFloatX)
+            // A collapsed visible range, for example before any data or zoom, or one lying wholly
+            // outside the data range, is widened to the whole data range.
+            if (window.FminFloatX == window.FmaxFloatX ||
+                window.FmaxFloatX <= window.FminXTotal || window.FminFloatX >= window.FmaxXTotal)
             {
                 window.FminFloatX = window.FminXTotal;
                 window.FmaxFloatX = window.FmaxXTotal;

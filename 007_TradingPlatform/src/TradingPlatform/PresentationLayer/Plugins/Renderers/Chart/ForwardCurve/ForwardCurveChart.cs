@@ -389,10 +389,10 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.ForwardCurve
             }
             wind.FminXTotal = number.GetValueOrDefault();
             wind.FmaxXTotal = num2.GetValueOrDefault();
-            // A collapsed visible range, for example 0..0 before any data, is widened to the full
-            // range. Then the visible range is clamped inside the total. Example: total 3..12 with
-            // visible 5..20 becomes 5..12.
-            if (wind.FminFloatX == wind.FmaxFloatX) {
+            // A collapsed visible range, for example 0..0 before any data, or one lying wholly
+            // outside the total, is widened to the full range. Then the visible range is clamped
+            // inside the total. Example: total 3..12 with visible 5..20 becomes 5..12.
+            if (wind.FminFloatX == wind.FmaxFloatX || wind.FmaxFloatX <= wind.FminXTotal || wind.FminFloatX >= wind.FmaxXTotal) {
                 wind.FminFloatX = wind.FminXTotal;
                 wind.FmaxFloatX = wind.FmaxXTotal;
             }
