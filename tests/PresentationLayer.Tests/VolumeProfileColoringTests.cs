@@ -62,4 +62,17 @@ public class VolumeProfileColoringTests
         Assert.Equal(0.0, (double)Call(cache, "GetTotal", RecentCumulativeLevelType.Last));
         model.Dispose();
     }
+
+    // The time histogram's colouring of the Delta field (its "Total for each node" levels): a positive delta takes the
+    // positive zone's level it reaches, a negative delta the negative zone's (the default levels: 50 % blue and red).
+    [Fact]
+    public void HistogramDeltaTakesTheLevelsOfItsSignsZone()
+    {
+        var manager = Activator.CreateInstance(typeof(VolumeProfileContentSettings).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Coloring.ColoringManager")!, true)!;
+        manager.GetType().GetProperty("DataSource")!.SetValue(manager, VolumeAnalysisField.Delta);
+        Color Back(double value) => ((SolidBrush)Call(manager, "GetBrush", 0L, value, 100.0, 0)).Color;
+
+        Assert.Equal(Color.FromArgb(41, 98, 255).ToArgb(), Back(60).ToArgb());
+        Assert.Equal(Color.FromArgb(239, 83, 80).ToArgb(), Back(-60).ToArgb());
+    }
 }

@@ -54,9 +54,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
         {
             VolumeProfileCustomColoringLevel result = null;
 
-            // Only a delta value of zero picks the negative levels, and every non-zero value,
-            // whatever its sign, picks the positive levels.
-            var key = deltaValue == 0 ? CustomLevelSelectorTypeNegative : CustomLevelSelectorTypePositive;
+            // A negative value (the manager passes the negative side's values negated) picks the
+            // negative levels, and any other value picks the positive levels.
+            var key = actualValue < 0 ? CustomLevelSelectorTypeNegative : CustomLevelSelectorTypePositive;
 
             foreach (var level in _customLevels[key])
             {
@@ -72,7 +72,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Colo
 
                 // Among all levels reached by the value, the one with the highest configured Value
                 // wins. For example, if levels 10 and 50 are both reached, 50 is used.
-                if (actualValue >= calculatedValue)
+                if (Math.Abs(actualValue) >= calculatedValue)
                 {
                     if (result == null || result.Value < level.Level.Value)
                         result = level.Level;
