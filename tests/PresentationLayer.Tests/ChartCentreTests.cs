@@ -3,7 +3,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace PresentationLayer.Tests;
 
-/// <summary>Pieces of the chart's centre: scale conversion between relative and log, cluster merging, session assignments.</summary>
+/// <summary>Pieces of the chart's centre: scale conversion between relative and log, cluster merging, session assignments, a drawing's visibility per chart.</summary>
 public class ChartCentreTests
 {
     [Fact]
@@ -36,6 +36,43 @@ public class ChartCentreTests
         Assert.Equal(new[] { 100.0, 101.0 }, merged.Keys.OrderBy(k => k));
         Assert.Equal(3, merged[100.0].Volume);
         Assert.Equal(4, merged[101.0].Volume);
+    }
+
+    // The profile's value area grows from the peak level towards the larger neighbour until it holds the percent of the
+    // total; an empty level passed on the way (empty levels included) does not drop the level taken beside it.
+    [Fact]
+    public void ValueAreaStopsOnceItHoldsThePercentAcrossAnEmptyLevel()
+    {
+        var data = new VolumeAnalysisData
+        {
+            Total = new VolumeAnalysisItem { Volume = 150 },
+            PriceLevels = new Dictionary<double, VolumeAnalysisItem>
+            {
+                [100.0] = new VolumeAnalysisItem { Volume = 10 },
+                [100.5] = new VolumeAnalysisItem { Volume = 30 },
+                [101.0] = new VolumeAnalysisItem { Volume = 100 },
+                [102.0] = new VolumeAnalysisItem { Volume = 10 },
+            },
+        };
+        const System.Reflection.BindingFlags any = System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic;
+        var type = typeof(TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileContentSettings).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileData")!;
+        var profile = type.GetMethod("Create", any)!.Invoke(null, [data, VolumeAnalysisField.Volume, true, double.MaxValue, double.MinValue, true, 0.5])!;
+
+        // 70 % of 150 is 105: the peak (100) and the 30 below it hold 130; the empty 101.5 above is passed on the way
+        dynamic range = type.GetMethod("GetValueAreaRange", any)!.Invoke(profile, [70.0])!;
+        Assert.Equal((1, 3), ((int)range.BottomPriceIndex, (int)range.TopPriceIndex));
+    }
+
+    // A profile's price fields (the price of the largest volume, of the largest trade) read as the symbol's prices.
+    [Fact]
+    public void ProfilePriceFieldsShowInTheSymbolsPriceFormat()
+    {
+        var symbol = TestMarket.AddSymbol("VPP"); // tick 0.01
+        var utils = typeof(TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileContentSettings).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils.VolumeProfileUtils")!;
+        var depth = utils.GetMethod("GetSymbolVolumeDepth", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public)!;
+
+        Assert.Equal(symbol.FormatPrice(101.5), depth.Invoke(null, [101.5, VolumeAnalysisField.MaxVolumePrice, symbol, null]));
+        Assert.Equal("101.50", depth.Invoke(null, [101.5, VolumeAnalysisField.MaxOneTradeVolumePrice, symbol, null]));
     }
 
     [Fact]
@@ -71,5 +108,19 @@ public class ChartCentreTests
         draw.Invoke(null, [graphics, new System.Drawing.Rectangle(10, 10, 0, 20), 3, "", System.Drawing.Color.Red, System.Drawing.Color.Blue, System.Drawing.Color.Black, pen, false, null, null, false, false]);
 
         Assert.Equal(0, bitmap.GetPixel(10, 15).A);
+    }
+
+    [Fact]
+    public void Drawing_hidden_on_a_chart_shows_again_after_its_settings_were_loaded_twice()
+    {
+        var config = new ChartVisibilityConfig();
+        config.SetVisibilityOnChart(7, false);
+        var saved = config.Settings;
+
+        config.Settings = saved;
+        config.Settings = saved;
+        config.SetVisibilityOnChart(7, true);
+
+        Assert.True(config.IsAllowed(7));
     }
 }

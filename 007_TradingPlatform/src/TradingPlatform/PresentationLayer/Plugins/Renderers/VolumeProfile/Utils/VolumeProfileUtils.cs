@@ -141,15 +141,18 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Util
                 case VolumeAnalysisField.BuyVolumePercent:
                 case VolumeAnalysisField.SellVolumePercent:
                 case VolumeAnalysisField.DeltaPercent:
+                case VolumeAnalysisField.TradesDeltaPercent:
+                    // Percent fields are rounded to two places and printed with the
+                    // current culture, so 12.3456 shows as "12.35" and 7.0 as "7". Neither the
+                    // provider nor AbbreviateVolume applies to these.
+                    return Math.Round(value, 2).ToString();
                 case VolumeAnalysisField.MaxOneTradeVolumePrice:
                 case VolumeAnalysisField.MaxOneBuyTradeVolumePrice:
                 case VolumeAnalysisField.MaxOneSellTradeVolumePrice:
                 case VolumeAnalysisField.MaxVolumePrice:
-                case VolumeAnalysisField.TradesDeltaPercent:
-                    // Percent and price fields are rounded to two places and printed with the
-                    // current culture, so 12.3456 shows as "12.35" and 7.0 as "7". Neither the
-                    // provider nor AbbreviateVolume applies to these.
-                    return Math.Round(value, 2).ToString();
+                    // Price fields use the symbol's price format; without a symbol they are
+                    // rounded to two places.
+                    return symbol?.FormatPrice(value) ?? Math.Round(value, 2).ToString();
                 case VolumeAnalysisField.Trades:
                 case VolumeAnalysisField.BuyTrades:
                 case VolumeAnalysisField.SellTrades:
