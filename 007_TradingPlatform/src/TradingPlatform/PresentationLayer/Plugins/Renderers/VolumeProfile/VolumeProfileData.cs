@@ -152,7 +152,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
                     if (highIndex < DataItems.Count)
                     {
                         double highValue = DataItems[highIndex].Item.GetValue(Field);
-                        if (highValue == 0.0 && IncludeEmptyLevels) continue;
+                        if (highValue == 0.0 && IncludeEmptyLevels)
+                        {
+                            remaining -= lowSum;
+                            continue;
+                        }
                         if (highValue < 0.0)
                         {
                             highValue = Math.Abs(highValue);
