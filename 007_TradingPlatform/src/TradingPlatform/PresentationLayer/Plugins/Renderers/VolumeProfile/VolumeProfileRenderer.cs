@@ -336,7 +336,7 @@ public class VolumeProfileRenderer
                     }
 
                     // This ensures the central area is inserted exactly once, right after the
-                    // first content column that gets past the visibility check.
+                    // first content column.
                     var zerothContentSetting = false;
 
                     for (var index = 0; index < contentSettings.Length; index++)
@@ -355,11 +355,6 @@ public class VolumeProfileRenderer
                         var footnotesUnvisible = false;
                         if (area.Left > rectangle.Right || area.Right < rectangle.Left)
                         {
-                            if (!data.ConsiderExtendingLinesBeyondVisibleZone)
-                            {
-                                continue;
-                            }
-
                             footnotesUnvisible = true;
                         }
 
@@ -412,7 +407,11 @@ public class VolumeProfileRenderer
                             WithGrid = !footprint.GeneralContentSettings.Enabled
                         };
 
-                        this.Render(gr, data1, data2, data3);
+                        // A column wholly outside the area is drawn only for its extending lines, or
+                        // not at all when they may not extend; either way it keeps its place, so the
+                        // next columns and the central area stay where they belong.
+                        if (!footnotesUnvisible || data.ConsiderExtendingLinesBeyondVisibleZone)
+                            this.Render(gr, data1, data2, data3);
 
                         outputX = rectangle.Right;
                         // The central area's X and width are written into
@@ -887,9 +886,10 @@ public class VolumeProfileRenderer
                 od.LevelsForMixing.Add(level1);
             }
 
-            // Operator precedence makes this ShowValue || (ShowLabel && !ExtendingLinesOnly), so
-            // values are flagged for text even on extending-lines-only passes.
-            level1.WithText = settings.ShowValue || settings.ShowLabel && !od.ExtendingLinesOnly;
+            // Only passes that draw text flag levels for it. Within those, operator precedence
+            // makes this ShowValue || (ShowLabel && !ExtendingLinesOnly), so values are flagged
+            // for text even on extending-lines-only passes.
+            level1.WithText = od.WithText && (settings.ShowValue || settings.ShowLabel && !od.ExtendingLinesOnly);
             var rectangle1 = new Rectangle((int)rectangle.Left, (int)this.levelRectangle.Y, (int)rectangle.Width,
                 (int)this.levelRectangle.Height);
 
