@@ -86,6 +86,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.Scalper
                     UpdateSymbolNetting();
                     currentSymbol.Updated += OnSymbolUpdated;
                 }
+                else
+                {
+                    symbolOnePosition = false;
+                    CurrentPosition = null;
+                }
             }
         }
 
