@@ -496,6 +496,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Scalper.Renderers
                 }
 
                 Brush miniBrush = null;
+                Brush mboBackBrush = null;
                 miniBrush = (SolidBrush)(priceItem.Type == ScalperDataItemType.Bid ? _rectBidMouseColorResource.Brush : _rectAskMouseColorResource.Brush);
                 if (cellMiniBackBrush != null)
                 {
@@ -509,13 +510,14 @@ namespace TradingPlatform.PresentationLayer.Plugins.Scalper.Renderers
                     // colour at alpha 50, so the per-order markers stand out over it.
                     if (mboUnitQty != maxQty)
                     {
-                        miniBrush = new SolidBrush(Color.FromArgb(50, borderColor));
+                        miniBrush = mboBackBrush = new SolidBrush(Color.FromArgb(50, borderColor));
                     }
                 }
 
                 // quantityRect is passed by ref. The base may narrow it to the bar's extent, and
                 // the per-order markers below are laid out inside that result.
                 DrawBackground(gr, availableQuantity, maxQty, mboUnitQty, miniBrush, ref quantityRect);
+                mboBackBrush?.Dispose();
 
                 if (EnabledMBO && MBOMode && priceItem.DetailedLevels != null)
                 {
