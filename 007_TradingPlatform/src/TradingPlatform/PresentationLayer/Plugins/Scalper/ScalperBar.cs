@@ -64,7 +64,7 @@ internal class ScalperBar : RendererBase
             int top = 40;
             // Mode states take priority over the wheel message. A mode banner always shows, and
             // the wheel message only shows while its countdown is positive.
-            if (_barTimeOffset > 0 || gm.ReduceOnlyMode || gm.MarkPriceMode || gm.IsIndicatorModeActive)
+            if (_barTimeOffset > 0 || gm.ReduceOnlyMode || gm.MarkPriceMode || gm.IsVwapLoading)
             {
                 string text = string.Empty;
                 if (gm.ReduceOnlyMode)
