@@ -316,8 +316,8 @@ internal class ScalperVwapIndicator : ICurrentSymbol, IDisposable, ICustomizable
                     var subSettings = new SettingsHolder(settingItems);
                     if (subSettings.TryGetValue(Strings.Aggregation, out var aggrItem))
                     {
-                        // If the name is unknown this yields null, and the next line then throws.
-                        HistoryAggregation = Core.Instance.HistoryAggregations[aggrItem.Value as string]?.Clone() as HistoryAggregation;
+                        // If the name is unknown the lookup yields null, and the current aggregation is kept.
+                        HistoryAggregation = (Core.Instance.HistoryAggregations[aggrItem.Value as string]?.Clone() as HistoryAggregation) ?? HistoryAggregation;
                     }
                     HistoryAggregation.Settings = settingItems;
                     ScheduleVwapLoaderUpdate();
