@@ -1,6 +1,7 @@
 using System.Drawing;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
+using TradingPlatform.PresentationLayer.Plugins.Abstractions.ContextMenu;
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking;
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking.EventArgs;
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Scopes;
@@ -102,5 +103,24 @@ public class LinkingTests
 
         foreach (var plugin in new[] { a, b, c })
             plugin.LinkingService.Dispose();
+    }
+
+    [Fact]
+    public void AScopeCheckedInTheMenuWhileLinkingIsDisabledIsTakenWithoutAColour()
+    {
+        TestApplication.Install();
+        var plugin = new LinkedPlugin { PluginState = PluginState.InitializeApplication };
+        plugin.LinkingService.AllowedScopes = [LinkingScope.Symbol, LinkingScope.Account];
+        var items = new List<NativeMenuItem>();
+        ((IHeaderContextMenuBuilder)plugin.LinkingService).BuildContextMenu(items);
+
+        // no colour chosen ("Disabled"): the account scope is checked
+        var account = items[0].Items.Single(i => Equals(i.Tag, LinkingScope.Account));
+        account.Checked = true;
+        account.Action(account);
+
+        Assert.Null(plugin.LinkingState.SelectedColor);
+        Assert.Contains(LinkingScope.Account, plugin.LinkingState.SelectedScopes);
+        plugin.LinkingService.Dispose();
     }
 }

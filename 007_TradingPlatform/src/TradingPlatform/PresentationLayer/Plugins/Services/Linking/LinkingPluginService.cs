@@ -295,7 +295,10 @@ public class LinkingPluginService :
         {
             selectedScopes.Add(scope);
 
-            ApplyScope(SelectedColor, scope);
+            if (SelectedColor is not null)
+            {
+                ApplyScope(SelectedColor, scope);
+            }
         }
         else
         {
