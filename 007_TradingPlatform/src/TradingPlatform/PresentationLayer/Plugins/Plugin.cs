@@ -2281,7 +2281,8 @@ namespace TradingPlatform.PresentationLayer.Plugins
             {
                 Assembly assembly = this.GetType().GetTypeInfo().Assembly;
                 using (Stream stream = assembly.GetManifestResourceStream(assembly.GetName().Name + PluginSettingsPredefinedKeys.ResourceNamespaceSeparator + name))
-                    return new Bitmap(stream);
+                using (Bitmap source = new Bitmap(stream))
+                    return new Bitmap(source);
             }
             catch (Exception ex)
             {

@@ -298,7 +298,10 @@ namespace TradingPlatform.PresentationLayer.Plugins
 					// open for writing.
 					using (System.IO.FileStream stream = new FileStream(imagePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
 					{
-						return new Bitmap(stream);
+						using (Bitmap source = new Bitmap(stream))
+						{
+							return new Bitmap(source);
+						}
 					}
 				}
 			}
@@ -564,7 +567,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 			string accountName = string.Empty;
 			string connectionName = string.Empty;
 			Account account = SelectedAccount;
-			bool isLocked = account.IsLocked();
+			bool isLocked = account != null && account.IsLocked();
 			if (account != null)
 			{
 				accountName = account.GetCurrentName();

@@ -27,12 +27,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
             {
                 var asm = Assembly.GetExecutingAssembly();
                 using (var stream = asm.GetManifestResourceStream(asm.GetName().Name + ".Resources.img_arrow_right_white.png"))
+                using (var source = new Bitmap(stream))
                 {
-                    imgArrowRight = new Bitmap(stream);
+                    imgArrowRight = new Bitmap(source);
                 }
                 using (var stream = asm.GetManifestResourceStream(asm.GetName().Name + ".Resources.img_arrow_left_black.png"))
+                using (var source = new Bitmap(stream))
                 {
-                    imgArrowLeftBlack = new Bitmap(stream);
+                    imgArrowLeftBlack = new Bitmap(source);
                 }
 
                 // Starts with the white arrow until OnThemeChanged picks one by brightness.
