@@ -76,6 +76,14 @@ public sealed class ConditionGroupViewController : TemplateViewController
     {
         base.OnPopulate();
 
+        foreach (ConditionItemViewController oldController in itemControllers)
+        {
+            oldController.RemoveRequested -= OnItemRemoveRequested;
+            oldController.ValueChanged -= OnValueChanged;
+            oldController.Dispose();
+        }
+        itemControllers.Clear();
+
         // recreate items HTML
         BindedObject.UpdateHtml(ElementId + g.qf.냞낕(), HtmlAction.SetInnerHtml, String.Empty);
 
