@@ -64,4 +64,16 @@ public class ConditionEditorTests
         Assert.True(category.IsCategoryForNotification(new DealTicket { Header = "No margin", Type = DealTicketType.Refuse }));
         Assert.False(category.IsCategoryForNotification(new DealTicket { Header = "Filled", Type = DealTicketType.Info }));
     }
+
+    [Fact]
+    public void The_filter_shown_again_keeps_one_editor_per_group_and_row()
+    {
+        var (settings, _) = EditFilter(new NotificationCustomCategory { Name = "Fills" });
+        var editor = Field<List<TemplateViewController>>(settings, "Controllers", typeof(SettingItemContainerViewController)).OfType<SettingItemConditionViewController>().Single();
+
+        editor.Populate();
+        var group = Assert.Single(Field<ConditionSetViewController>(editor, "_conditionView").groupControllers);
+        group.Populate();
+        Assert.Single(Field<List<ConditionItemViewController>>(group, "itemControllers"));
+    }
 }

@@ -106,6 +106,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
             // Clears the rendered items before rebuilding them from the data, so populating twice
             // does not duplicate groups.
             BindedObject.UpdateHtml($"{ElementId}_{ItemsId}", HtmlAction.SetInnerHtml, string.Empty);
+            groupControllers.Clear();
             collapseButton.Populate();
 
             // Uses the overload that takes an existing set, which renders it without adding it to
