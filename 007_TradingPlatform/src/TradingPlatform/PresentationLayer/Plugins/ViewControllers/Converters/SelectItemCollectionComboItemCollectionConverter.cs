@@ -46,6 +46,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Converters
                 }
                 else
                     convertedValue = Array.Empty<SelectItem>().ToList();
+
+                return true;
             }
 
             return false;
