@@ -27,6 +27,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Converters
                     convertedValue = fromCollection.Select(x => x.Value.ToString()).ToList();
                 else
                     convertedValue = Array.Empty<string>();
+                return true;
             }
 
             return false;
