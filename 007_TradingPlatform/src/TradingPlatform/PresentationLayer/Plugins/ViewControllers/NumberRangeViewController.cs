@@ -371,12 +371,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                 return new ValidateResult() { State = ValidateState.Error, Reason = "Maximum value isn't greater than the minimum value." };
             }
 
-            if ((min % Increment != decimal.Zero))
+            if (Increment != decimal.Zero && (min % Increment != decimal.Zero))
             {
                 return new ValidateResult() { State = ValidateState.Error, Reason = $"The number must be a multiple of {Increment}." };
             }
 
-            if (max % Increment != decimal.Zero)
+            if (Increment != decimal.Zero && max % Increment != decimal.Zero)
             {
                 return new ValidateResult() { State = ValidateState.Error, Reason = $"The number must be a multiple of {Increment}." };
             }
