@@ -54,4 +54,15 @@ public class ViewControllerTests
         var rows = (System.Collections.ICollection)type.BaseType.GetField("items", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).GetValue(editor);
         Assert.Equal(2, rows.Count);
     }
+
+    [Fact]
+    public void RadioSwitchSelectsTheItemItShowsChecked()
+    {
+        var radio = new RadioButtonSwitcherViewController(new FakeHtml(), "mode");
+        Assert.Empty(radio.Items);
+
+        var items = new List<SelectItem> { new("Simple", 0), new("Multi", 1) };
+        radio.Items = items;
+        Assert.Same(items[0], radio.SelectedItem);
+    }
 }

@@ -49,7 +49,7 @@ public sealed class RadioButtonSwitcherViewController : ViewController {
 	[Bindable("items")]
 	public List<SelectItem> Items {
 		// Returns a copy, so changing the returned list does not affect the buttons.
-		get => [.._items];
+		get => [.. _items ?? Enumerable.Empty<SelectItem>()];
 		set {
 			// The old buttons are always disposed, even when the new value is null, which leaves
 			// the switch with no buttons.
@@ -79,6 +79,9 @@ public sealed class RadioButtonSwitcherViewController : ViewController {
 				radioButtonViewController.ValueChanged += RadioButtonValueChanged;
 				_radioButtons.Add(radioButtonViewController);
 			}
+
+			if (_items.Count > 0 && _items[selectedItemIndex] != SelectedItem)
+				SelectedItem = _items[selectedItemIndex];
 		}
 	}
 
