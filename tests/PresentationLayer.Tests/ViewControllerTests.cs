@@ -1,3 +1,5 @@
+using System.Drawing;
+using System.Reflection;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
@@ -64,5 +66,23 @@ public class ViewControllerTests
         var items = new List<SelectItem> { new("Simple", 0), new("Multi", 1) };
         radio.Items = items;
         Assert.Same(items[0], radio.SelectedItem);
+    }
+
+    private static T Field<T>(object owner, string name)
+        => (T)owner.GetType().GetField(name, BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(owner);
+
+    [Fact]
+    public void ColourSwitchedOffAndOnAgainGetsItsLoadedColourBack()
+    {
+        var setting = new SettingItemColor("Line", Color.Red) { AllowDisableColor = true };
+        var editor = SettingItemViewController.CreateController(new FakeHtml(), setting);
+        editor.Populate();
+        Assert.Equal(Color.Red, setting.Value);
+        var enable = Field<CheckBoxViewController>(editor, "enableColorCheckBox");
+
+        enable.Checked = false;
+        Assert.Equal(Color.Empty, setting.Value);
+        enable.Checked = true;
+        Assert.Equal(Color.Red, setting.Value);
     }
 }

@@ -17,7 +17,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         private CheckBoxViewController enableColorCheckBox;
         /// <summary>
         /// Remembers the last colour chosen while the picker was enabled, so re-enabling restores
-        /// it; it starts as Color.Empty.
+        /// it; it starts from the loaded setting value.
         /// </summary>
         private Color lastColor;
 
@@ -74,7 +74,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             {
                 // An empty colour means the colour is disabled, so the toggle starts checked only
                 // for a non-empty value.
-                this.enableColorCheckBox.Checked = !((Color)this.colorItem.Value).IsEmpty;
+                this.lastColor = (Color)this.colorItem.Value;
+                this.enableColorCheckBox.Checked = !this.lastColor.IsEmpty;
                 this.colorPicker.Enabled = this.enableColorCheckBox.Checked;
             }
 
@@ -169,7 +170,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 
         /// <summary>
         /// Disabling stores Color.Empty as the setting value; enabling restores lastColor, which is
-        /// Empty if no colour was ever picked.
+        /// Empty if no colour was ever picked or loaded.
         /// </summary>
         private void OnEnableColorChanged(ViewController sender)
         {
