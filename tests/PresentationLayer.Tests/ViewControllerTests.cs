@@ -85,4 +85,26 @@ public class ViewControllerTests
         enable.Checked = true;
         Assert.Equal(Color.Red, setting.Value);
     }
+
+    [Fact]
+    public void DateOnlySettingShowsItsOwnDayInAZoneWestOfUtc()
+    {
+        var time = Core.Instance.TimeUtils;
+        var before = time.SelectedTimeZone;
+        time.SelectedTimeZone = new TradingPlatform.BusinessLayer.TimeZone { Id = "America/New_York" };
+        try
+        {
+            var day = new DateTime(2024, 3, 15, 0, 0, 0, DateTimeKind.Utc);
+            var setting = new SettingItemDateTime("Expiry", day) { Format = DatePickerFormat.Date };
+            var editor = SettingItemViewController.CreateController(new FakeHtml(), setting);
+            editor.Populate();
+
+            var picker = Field<TradingPlatform.PresentationLayer.Plugins.ViewControllers.DateTimeViewController.DateTimeViewController>(editor, "dateTimeViewController");
+            Assert.Equal(day.Date, picker.SelectedDate?.Date);
+        }
+        finally
+        {
+            time.SelectedTimeZone = before;
+        }
+    }
 }

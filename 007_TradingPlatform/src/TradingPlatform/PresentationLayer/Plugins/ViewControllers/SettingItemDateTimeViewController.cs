@@ -96,7 +96,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                 return;
             }
 
-			dateTimeViewController.SelectedDate = Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone((DateTime)settingItemDateTime.Value);
+			dateTimeViewController.SelectedDate = settingItemDateTime.Format == DatePickerFormat.Date
+				? (DateTime)settingItemDateTime.Value
+				: Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone((DateTime)settingItemDateTime.Value);
         }
 
 		public override void Localize()
@@ -126,7 +128,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 
 				if (source is SettingItemDateTime settingItemDateTime)
 				{
-					convertedValue = Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone((DateTime)settingItemDateTime.Value);
+					convertedValue = settingItemDateTime.Format == DatePickerFormat.Date
+						? (DateTime)settingItemDateTime.Value
+						: Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone((DateTime)settingItemDateTime.Value);
 					return true;
 				}
 
