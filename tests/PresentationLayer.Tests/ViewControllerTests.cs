@@ -107,4 +107,35 @@ public class ViewControllerTests
             time.SelectedTimeZone = before;
         }
     }
+
+    [Fact]
+    public void FilePickedInTheDefaultFolderIsStoredRelativeToIt()
+    {
+        var folder = Directory.CreateTempSubdirectory().FullName;
+        var inside = Path.Combine(folder, "a.csv");
+        var beside = folder + "base.csv"; // a sibling whose name begins with the folder's
+        File.WriteAllText(inside, "");
+        File.WriteAllText(beside, "");
+        try
+        {
+            // the core gives a file setting no editor kind of its own, so its editor is made as the factory makes it
+            var setting = new SettingItemFile("Data", null) { DefaultFolder = folder + Path.DirectorySeparatorChar };
+            var type = typeof(SettingItemViewController).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemFileViewController");
+            var editor = (SettingItemViewController)Activator.CreateInstance(type, new FakeHtml(), setting, null);
+            editor.Initialize();
+            var pick = type.GetMethod("SetFile", BindingFlags.Instance | BindingFlags.NonPublic)!;
+
+            pick.Invoke(editor, new object[] { inside });
+            Assert.Equal("a.csv", setting.Value);
+
+            setting.DefaultFolder = folder;
+            pick.Invoke(editor, new object[] { beside });
+            Assert.Equal(beside, setting.Value);
+        }
+        finally
+        {
+            File.Delete(beside);
+            Directory.Delete(folder, true);
+        }
+    }
 }

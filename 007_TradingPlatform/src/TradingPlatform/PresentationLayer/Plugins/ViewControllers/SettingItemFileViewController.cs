@@ -110,9 +110,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                 // Paths inside DefaultFolder are stored relative to it. The match ignores case,
                 // and the extra character skips the separator. Example: folder "C:\data" and file
                 // "C:\data\a.csv" give "a.csv".
-                if (!string.IsNullOrEmpty(settingItemFile.DefaultFolder) && file.StartsWithCI(settingItemFile.DefaultFolder))
+                var folder = settingItemFile.DefaultFolder?.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
+                if (!string.IsNullOrEmpty(folder) && file.Length > folder.Length && file.StartsWithCI(folder)
+                    && (file[folder.Length] == Path.DirectorySeparatorChar || file[folder.Length] == Path.AltDirectorySeparatorChar))
                 {
-                    file = file.Substring(settingItemFile.DefaultFolder.Length + 1);
+                    file = file.Substring(folder.Length + 1);
                 }
                 settingItemFile.Value = file;
                 UpdateFile();
