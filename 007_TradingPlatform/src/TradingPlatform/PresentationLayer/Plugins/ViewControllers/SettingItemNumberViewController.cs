@@ -129,7 +129,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         /// </summary>
         private bool SettingItemNumberUpdateFilter(IBindableEntity target)
         {
-            return target is not SettingItem {ValueChangingReason: not SettingItemValueChangingReason.Gui} || !this.numericViewController.IsFocused;
+            return target is not SettingItem {ValueChangingReason: SettingItemValueChangingReason.Gui} || !this.numericViewController.IsFocused;
         }
     }
 }
