@@ -100,6 +100,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             }
             
             this.BindedObject.UpdateHtml(this.ElementId + Resources.NameSuffix_Color2Title, HtmlAction.SetVisible, this.settingItemPairColor.AllowDisableColor2 ? (object) true : false);
+            
+            this.color2EnableCheckBox.Populate();
         }
         
         protected override void SubscribeEvents()
