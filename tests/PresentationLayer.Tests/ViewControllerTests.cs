@@ -138,4 +138,22 @@ public class ViewControllerTests
             Directory.Delete(folder, true);
         }
     }
+
+    [Fact]
+    public void PasswordTypedIntoAnEmptySettingIsKeptAsTheBoxSays()
+    {
+        // the core gives a password setting no editor kind of its own, so its editor is made as the factory makes it
+        var setting = new SettingItemPassword("Secret", null);
+        var type = typeof(SettingItemViewController).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemPasswordViewController");
+        var editor = (SettingItemViewController)Activator.CreateInstance(type, new FakeHtml(), setting, null);
+        editor.Initialize();
+        editor.BindingContext = setting;
+        editor.Populate();
+
+        Field<PasswordViewController>(editor, "passwordViewController").Text = "pa55";
+
+        var holder = Assert.IsType<PasswordHolder>(setting.Value);
+        Assert.Equal("pa55", holder.Password);
+        Assert.False(holder.SavePassword);
+    }
 }

@@ -45,12 +45,16 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         /// </summary>
         private void OnPasswordChanged(ViewController sender)
         {
+            if (this.settingItemPassword.Value == null)
+                this.settingItemPassword.Value = new PasswordHolder(null, this.passwordViewController.SavePassword);
             ((PasswordHolder) this.settingItemPassword.Value).Password = this.passwordViewController.Text;
             this.OnValueChanged();
         }
         
         private void OnSavePasswordChanged(ViewController sender)
         {
+            if (this.settingItemPassword.Value == null)
+                this.settingItemPassword.Value = new PasswordHolder(null, this.passwordViewController.SavePassword);
             ((PasswordHolder) this.settingItemPassword.Value).SavePassword = this.passwordViewController.SavePassword;
             this.OnValueChanged();
         }
