@@ -84,7 +84,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Settings {
         protected virtual void OnToggleButtonClick(object sender, System.EventArgs e) {
             this.isToggled = !this.isToggled;
             BindedObject.UpdateHtml(this.ElementId,
-                this.isToggled ? HtmlAction.addClass : HtmlAction.removeClass,
+                this.isToggled ? HtmlAction.AddClass : HtmlAction.RemoveClass,
                 g.qf.냀내()
                 );
         }
