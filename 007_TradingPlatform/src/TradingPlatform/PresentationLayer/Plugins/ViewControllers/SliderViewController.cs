@@ -26,11 +26,11 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
         private ulong stepsCount = Min;
         private ulong currentStep;
         /// <summary>
-        /// Width in pixels of one step, never below 1 so the division in Update cannot divide by
-        /// zero. Example: a 200 px plate with 50 steps gives 4 px per step; with 1000 steps it
-        /// gives 1 px, not 0.2.
+        /// Width in pixels of one step; a zero plate width gives 1 so the division in Update cannot
+        /// divide by zero. Example: a 200 px plate with 50 steps gives 4 px per step; with 1000 steps
+        /// it gives 0.2 px.
         /// </summary>
-        private decimal PixelsPerStep => Math.Max((decimal)this.plateBounds.Width / this.StepsCount, 1);
+        private decimal PixelsPerStep => this.plateBounds.Width > 0 ? (decimal)this.plateBounds.Width / this.StepsCount : 1;
         private string text;
 
         /// <summary>
@@ -289,7 +289,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             // 11. Positions left of the edge count as 0.
             decimal step = Math.Round((Math.Max(mouseX, minimum) - minimum) / this.PixelsPerStep);
 
-            this.CurrentStep = (ulong)step;
+            this.CurrentStep = (ulong)Math.Min(step, this.StepsCount);
         }
 
         /// <summary>
