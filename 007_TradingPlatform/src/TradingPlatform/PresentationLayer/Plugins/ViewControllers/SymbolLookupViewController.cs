@@ -179,6 +179,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     return;
                 }
 
+                if (Equals(this.SelectedSymbol, fullSymbol))
+                {
+                    this.UpdateSelection(this.SelectedSymbol);
+                    return;
+                }
+
                 this.SelectedSymbol = fullSymbol;
             }, token);
         }
