@@ -1,6 +1,10 @@
+using System.Collections.ObjectModel;
+using System.Reflection;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
+using TradingPlatform.PresentationLayer.Plugins.ViewControllers.Table;
+using TradingPlatform.PresentationLayer.Plugins.ViewControllers.Table.Abstractions;
 using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 
 namespace PresentationLayer.Tests;
@@ -29,6 +33,27 @@ public class TableAreaTests
         var items = Assert.Single(alert.Groups).ConditionItems;
         Assert.Equal(2, items.Count);
         Assert.Equal(price, items[1].Column);
+    }
+
+    private sealed class Cell : ITableDataObject { }
+
+    private sealed class CellText : ITableCellDataProvider
+    {
+        public object GetCellData(ITableDataObject rowDataObject, ITableDataObject columnDataObject) => "x";
+    }
+
+    [Fact]
+    public void TableGivenNewColumnsKeepsOnlyTheirCellsInItsRows()
+    {
+        var table = new TableViewController(new FakeHtml(), "table", new CellText());
+        table.AddRow(new Cell());
+        var columns = typeof(TableViewController).GetProperty("ColumnsObjects", BindingFlags.Instance | BindingFlags.NonPublic)!;
+
+        columns.SetValue(table, new ObservableCollection<ITableDataObject> { new Cell(), new Cell() });
+        columns.SetValue(table, new ObservableCollection<ITableDataObject> { new Cell() });
+
+        var row = Assert.Single((List<TableRowViewController>)typeof(TableViewController).GetField("_bodyRows", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(table));
+        Assert.Single((System.Collections.IList)typeof(TableRowViewController).GetField("_tableCells", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(row));
     }
 
     [Fact]

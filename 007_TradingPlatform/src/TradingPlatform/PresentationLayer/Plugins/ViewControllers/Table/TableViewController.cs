@@ -58,6 +58,18 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Table
                     old.CollectionChanged -= ColumnsCollectionChanged;
                 }
 
+                foreach (var column in _unpinnedColumns)
+                {
+                    foreach (var headerRow in _headerRows)
+                    {
+                        headerRow.RemoveCell(column.DataObject);
+                    }
+
+                    foreach (var bodyRow in _bodyRows)
+                    {
+                        bodyRow.RemoveCell(column.DataObject);
+                    }
+                }
                 _unpinnedColumns.Clear();
                 // Null leaves no unpinned columns and nothing subscribed.
                 if (_columnsObjects == null)
