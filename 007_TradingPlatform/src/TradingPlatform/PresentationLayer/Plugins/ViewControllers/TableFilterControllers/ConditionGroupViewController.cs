@@ -100,6 +100,13 @@ public class ConditionGroupViewController : TemplateViewController
         // Clears the items markup first so a repeated populate does not duplicate rendered
         // conditions.
         BindedObject.UpdateHtml(ElementId + ConditionItems, HtmlAction.SetInnerHtml, string.Empty);
+        foreach (var oldItem in conditionItems)
+        {
+            oldItem.RemoveRequested -= Remove;
+            oldItem.ValueChanged -= _conditionItemViewController_ValueChanged;
+            oldItem.Dispose();
+        }
+        conditionItems.Clear();
         addButtonViewController.Populate();
 
         foreach (var item in conditionGroup.ConditionItems)
