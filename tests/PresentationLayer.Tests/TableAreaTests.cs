@@ -35,6 +35,24 @@ public class TableAreaTests
         Assert.Equal(price, items[1].Column);
     }
 
+    [Fact]
+    public void AlertEditorShownAgainKeepsOneEditorPerGroupAndCondition()
+    {
+        var price = new ColumnBaseInformation("Last", TableBaseType.Double, "Last");
+        var alert = new AlertData { Name = "Spike", Columns = { price } };
+        alert.Groups.Add(new ConditionGroup { ConditionItems = { new ConditionItem { Column = price, ConditionValue = "10" } } });
+        var editor = SettingItemViewController.CreateController(new FakeHtml(), new SettingItemAlert("Alert", alert));
+        editor.Initialize();
+        editor.Populate();
+
+        editor.Populate();
+        var set = (TradingPlatform.PresentationLayer.Plugins.ViewControllers.TableFilterControllers.ConditionSetViewController)editor.GetType()
+            .GetField("conditionSetViewController", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(editor);
+        var group = Assert.Single(set.groupControllers);
+        group.Populate();
+        Assert.Single((System.Collections.IList)group.GetType().GetField("conditionItems", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(group));
+    }
+
     private sealed class Cell : ITableDataObject { }
 
     private sealed class CellText : ITableCellDataProvider

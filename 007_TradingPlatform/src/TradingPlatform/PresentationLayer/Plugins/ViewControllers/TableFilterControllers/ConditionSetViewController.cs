@@ -109,6 +109,7 @@ public class ConditionSetViewController:TemplateViewController
         // Clears the items container first, so populating again does not leave group markup from
         // an earlier population.
         BindedObject.UpdateHtml(ElementId + $"items", HtmlAction.SetInnerHtml, string.Empty);
+        groupControllers.Clear();
         collapserButton.Populate();
         foreach (var pair in conditionSet.Groups)
         {
