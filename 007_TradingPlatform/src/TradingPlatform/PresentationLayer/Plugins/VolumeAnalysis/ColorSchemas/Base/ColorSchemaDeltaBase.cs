@@ -97,7 +97,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.VolumeAnalysis.ColorSchemas.
                             // Negative deltas are compared by magnitude, so a threshold works the
                             // same whether it is stored as positive or negative, e.g. -600 reaches
                             // a threshold of 500.
-                            if (Math.Abs(value) >= Math.Abs(checkedValue) && (valueCustomColoringLevel == null || valueCustomColoringLevel.Value < item.Level.Value))
+                            if (Math.Abs(value) >= Math.Abs(checkedValue) && (valueCustomColoringLevel == null || Math.Abs(valueCustomColoringLevel.Value) < Math.Abs(item.Level.Value)))
                             {
                                 valueCustomColoringLevel = item.Level;
                             }    
