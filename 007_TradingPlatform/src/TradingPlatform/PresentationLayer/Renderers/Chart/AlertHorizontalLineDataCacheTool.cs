@@ -747,6 +747,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         break;
                     }
                 }
+
+                if (result)
+                    break;
             }
 
             // The user's text is appended after a separator only when a cross fired and the text
