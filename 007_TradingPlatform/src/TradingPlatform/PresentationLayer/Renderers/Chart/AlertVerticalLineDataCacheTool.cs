@@ -147,7 +147,7 @@ public class AlertVerticalLineDataCacheTool : VerticalLineDataCacheTool
       SettingsHolder settingsHolder = new SettingsHolder(value);
       // Either key lets processing continue, but only a SettingItemLineOptions item updates color,
       // style and width, so a plain Color item changes nothing here.
-      if (!settingsHolder.TryGetValue("Color", out settingItem) && !settingsHolder.TryGetValue("LineOptions", out settingItem))
+      if (!settingsHolder.TryGetValue("LineOptions", out settingItem) && !settingsHolder.TryGetValue("Color", out settingItem))
         return;
       if (settingItem is SettingItemLineOptions settingItem1 && settingItem1.Value is LineOptions)
       {
@@ -232,7 +232,7 @@ public class AlertVerticalLineDataCacheTool : VerticalLineDataCacheTool
     DateTime dateTime2 = new DateTime(ticks2, DateTimeKind.Utc);
     DateTime time = TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.ConvertFromUTCToTimeZone(dateTime2, timeZone);
     // The timestamp is shown in the caller's time zone, not in UTC.
-    alertText = $"plugins.tools.triggered-at{time}!";
+    alertText = $"{"plugins.tools.triggered-at".localizeTool()} {time}!";
     alertName = "AlertVerticalLine";
     if (!string.IsNullOrEmpty(this.AlertText))
       alertText = alertText + Environment.NewLine + this.AlertText;
