@@ -9,10 +9,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 /// The three points are the handle and the two prong anchors. The median runs from point 0 through
 /// the midpoint of points 1 and 2.
 /// </summary>
-[DrawingToolID("4.1", D.ANGULAR_LINE)]
+[DrawingToolID("4.1", D.AndrewsPitchfork)]
 public class AndrewsPitchforkToolView : ToolView
 {
-    public override string Title => D.RAIL_FAST_LINE.GetDescription();
+    public override string Title => D.AndrewsPitchfork.GetDescription();
     private double _maxMedianX;
     private double _maxMedianY;
     private double _tempX;
