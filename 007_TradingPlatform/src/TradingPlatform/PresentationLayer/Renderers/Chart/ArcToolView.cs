@@ -125,7 +125,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     // Samples that do not fit into the existing point array are dropped, so the
                     // array length is never changed.
-                    if (array.Length <= 2 + i)
+                    if (array.Length <= base.dataCacheTool.PointLevel + i)
                     {
                         break;
                     }
