@@ -203,9 +203,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 System.Drawing.Pen linePen = new System.Drawing.Pen(highlight ? DataCacheTool.GetLighterColor(options[index].Line.Color) : options[index].Line.Color, options[index].Line.Width);
                 System.Drawing.Pen rayPen = Utils.ProcessPen(options[index].Line.Color, options[index].Line.Width, StyleRay);
                 Utils.ProcessPen(linePen, options[index].Line.Style);
-                // A custom level always fills with its opaque line colour, ignoring
-                // ShowFilledArea.
-                return new FibLineStyle(linePen, options[index].CaptionFont, options[index].CaptionFontColor, rayPen, new SolidBrush(options[index].Line.Color));
+                // A custom level fills with its line colour at the fill transparency, and only
+                // when ShowFilledArea is on.
+                Brush customFillBrush = (ShowFilledArea ? new SolidBrush(Color.FromArgb(fillAreaTransparency, options[index].Line.Color)) : null);
+                return new FibLineStyle(linePen, options[index].CaptionFont, options[index].CaptionFontColor, rayPen, customFillBrush);
             }
             // A null brush here turns filling off for non-custom levels.
             Brush fillAreaBrush = (ShowFilledArea ? FilledAreaBrush : null);
