@@ -216,7 +216,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				if (Drawings is CompositeToolsCache drawings)
 					settings.Add(drawings.SaveDrawings(Drawings.GetAll(null).Where(x => x.Availability is DrawingAvailability.ForAllSymbols && x.Source == null)));
 
-				settings.Add(new SettingItemGroup(ChartStrings.VolumeAnalysisSettingsKey(), VolumeAnalysisRenderersSet.Settings, 0) { VisibilityMode = VisibilityMode.Advanced });
+				if (VolumeAnalysisRenderersSet != null)
+					settings.Add(new SettingItemGroup(ChartStrings.VolumeAnalysisSettingsKey(), VolumeAnalysisRenderersSet.Settings, 0) { VisibilityMode = VisibilityMode.Advanced });
 
 				var modelSettings = Model.Settings;
 				settings.AddRange(modelSettings);
@@ -405,7 +406,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				if (settingsList.TryGetValue(ChartStrings.MainPriceScaleGroupKey(), out val4))
 					MainWindowPriceScaleRenderer.Settings = (List<SettingItem>)val4.Value;
 
-				if (settingsList.TryGetValue(ChartStrings.VolumeAnalysisSettingsKey(), out val4))
+				if (VolumeAnalysisRenderersSet != null && settingsList.TryGetValue(ChartStrings.VolumeAnalysisSettingsKey(), out val4))
 					VolumeAnalysisRenderersSet.Settings = (List<SettingItem>)val4.Value;
 
 				if (settingsList.TryGetValue(ChartStrings.SeparatePriceScaleGroupKey(), out val4))
