@@ -273,7 +273,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // Removing a volume-analysis indicator triggers a recalculation only when calculation
             // has been started for this chart.
-            if (indicator is IVolumeAnalysisIndicator && this.cashItem.historicalData.VolumeAnalysisCalculationProgress is not null)
+            if (indicator is IVolumeAnalysisIndicator && this.cashItem?.historicalData?.VolumeAnalysisCalculationProgress is not null)
             {
                 this.VolumeAnalysisRenderersSet.RecalculateVolumeAnalysisAsync();
             }
