@@ -241,7 +241,7 @@ public partial class Chart : ChartBase, ICustomizable, IScrollableChart, ICrossh
                 ChartIndicatorRenderer r = window.IndicatorStorageRenderer.Indicators[i];
                 // The first renderer whose indicator key matches the reloaded script is replaced;
                 // later matches in other windows are left alone.
-                if (r.Indicator.Key == scriptInfo.Key)
+                if (r.Indicator is not null && r.Indicator.Key == scriptInfo.Key)
                 {
                     indRenderer = r;
                     break;
