@@ -453,14 +453,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 int index = cashItem.historicalData.Count - 1;
                 var currItem = cashItem[cashItem.historicalData.Count - 1];
-                // Searches the whole history backwards, so with the new bar already stored this
-                // usually returns the new bar itself.
-                var prevItem = GetLastEntryInRequestedInterval();
+                // The last screen position is always a real bar, so it is the bar before the new one.
+                var prevItem = indexesOfElements.Count > 0 && indexesOfElements[indexesOfElements.Count - 1] >= 0 ? cashItem[indexesOfElements[indexesOfElements.Count - 1]] : null;
                 long currTL = currItem.TicksLeft;
                 long currTR = currItem.TicksRight;
-                // Taken from the current bar, not prevItem, so prevData < currTL holds only if the
-                // current bar ends before it starts.
-                var prevData = prevItem != null ? currItem.TicksRight : 0;
+                // Close time of the previous bar, so prevData < currTL holds when there is a gap.
+                var prevData = prevItem != null ? prevItem.TicksRight : 0;
 
                 if (settings.ShowEmptyBars)
                 {
@@ -865,7 +863,15 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         {
                             // Создаем кластер из нескольких.
 
-                            if (volumeAnalysisDataRecalculatedCache.TryGetValue(lt, out var aggregatedData))
+                            ClusterProcessor aggregatedData;
+                            bool cached;
+
+                            lock (volumeAnalysisDataRecalculatedCache)
+                            {
+                                cached = volumeAnalysisDataRecalculatedCache.TryGetValue(lt, out aggregatedData);
+                            }
+
+                            if (cached)
                             {
                                 volumeAnalysisData = aggregatedData.CreateAggregatedSnapshot(VolumeAnalysisForcedAggregationLevel);
                             }
@@ -1801,9 +1807,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 if (hItem.VolumeAnalysisData != null)
                 {
-                    if (!volumeAnalysisDataRecalculatedCache.ContainsKey(hItem.TicksLeft))
+                    lock (volumeAnalysisDataRecalculatedCache)
                     {
-                        volumeAnalysisDataRecalculatedCache[hItem.TicksLeft] = new ClusterProcessor(hItem.VolumeAnalysisData, tickSize);
+                        if (!volumeAnalysisDataRecalculatedCache.ContainsKey(hItem.TicksLeft))
+                        {
+                            volumeAnalysisDataRecalculatedCache[hItem.TicksLeft] = new ClusterProcessor(hItem.VolumeAnalysisData, tickSize);
+                        }
                     }
                 }
             }
@@ -1830,7 +1839,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // existing entries and adds the missing ones.
                 if (volumeAnalysisTickSize2 != tickSize || volumeAnalysisCStep2 != cStep)
                 {
-                    volumeAnalysisDataRecalculatedCache.Clear();
+                    lock (volumeAnalysisDataRecalculatedCache)
+                    {
+                        volumeAnalysisDataRecalculatedCache.Clear();
+                    }
                 }
 
                 NeedRecalculateVolumeAnalysis = false;
