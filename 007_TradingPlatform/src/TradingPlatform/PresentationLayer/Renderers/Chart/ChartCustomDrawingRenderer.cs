@@ -84,10 +84,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     {
                         ChartIndicatorRenderer indicatorRenderer = indicatorsRendererList[i];
 
-                        // Background indicators are skipped in the main window unless this is the
+                        // Background indicators are skipped in the main window during the
                         // foreground pass, and foreground indicators are skipped during the
                         // background pass.
-                        if (window.IsMainWindow && ((indicatorRenderer.IsBackGround && (int)chartToolDrawingType != (int)ChartToolRendererDrawingType.Foreground) || (!indicatorRenderer.IsBackGround && (int)chartToolDrawingType == (int)ChartToolRendererDrawingType.Background)))
+                        if (window.IsMainWindow && ((indicatorRenderer.IsBackGround && (int)chartToolDrawingType == (int)ChartToolRendererDrawingType.Foreground) || (!indicatorRenderer.IsBackGround && (int)chartToolDrawingType == (int)ChartToolRendererDrawingType.Background)))
                             continue;
                         else if (!indicatorRenderer.Allowed)
                             continue;
