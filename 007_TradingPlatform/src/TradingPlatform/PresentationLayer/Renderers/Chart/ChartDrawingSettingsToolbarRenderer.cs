@@ -255,7 +255,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             if (!IsRendererArea(e.Location))
             {
-                return base.ProcessMouseUp(e);
+                return base.ProcessMouseDown(e);
             }
 
             // Starting a drag closes any open popup. The grab offset keeps the handle under the
