@@ -728,6 +728,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			{
 				chart.OnReplaceCacheItemSeries -= ReplaceCacheItemSeries;
 			}
+			Activated = false;
+			if (historicalData != null)
+			{
+				historicalData.NewHistoryItem -= HistoricalBars_NewHistoryItem;
+				historicalData = null;
+			}
 			base.Dispose();
 		}
 
