@@ -154,4 +154,37 @@ public class EventTradingPanelTests
             connection.Disconnect();
         }
     }
+
+    // The chart's event-trading levels buy a strike for the chart's order quantity: 0.3 of a symbol traded in steps of
+    // 0.1 is a whole number of steps and is sent for the chart's account (before: 0.3 % 0.1 in doubles left a remainder
+    // and the order was refused).
+    [Fact]
+    public void A_chart_strike_buys_a_quantity_in_whole_lot_steps()
+    {
+        var application = Headless.InstallApplication();
+        var chart = (TradingPlatform.PresentationLayer.Renderers.Chart.Chart)typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null)!;
+        typeof(Application).GetProperty(nameof(Application.Instance))!.SetValue(null, application);
+        _ = TestMarket.Connection;
+        var connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "event trading chart", VendorName = BinaryTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        connection.Connect();
+        var vendor = (BinaryTestVendor)connection.Vendor;
+        try
+        {
+            typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(vendor, [new MessageSymbol("EVT-STEP")
+            { Name = "EVT-STEP", SymbolType = SymbolType.Option_Binary, QuotingCurrencyAssetID = "USD", TickSize = 0.01, LotSize = 1, LotStep = 0.1, MinLot = 0.1, MaxLot = 100, HistoryType = HistoryType.BidAsk }]);
+            var symbol = connection.BusinessObjects.GetSymbol("EVT-STEP");
+            chart.Model.Account = connection.BusinessObjects.Accounts.Single();
+            chart.EventTradingRenderer.OrderQuantity = 0.3;
+
+            chart.EventTradingRenderer.GetType().GetMethod("HandleZoneQuote", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(chart.EventTradingRenderer, [symbol]);
+
+            Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Placed) return vendor.Placed.Count == 1; }, 10000));
+            Assert.Equal((0.3, chart.Model.Account.Id), (vendor.Placed[0].Quantity, vendor.Placed[0].Account.Id));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }

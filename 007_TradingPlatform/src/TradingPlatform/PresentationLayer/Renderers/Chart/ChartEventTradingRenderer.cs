@@ -20,6 +20,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private ChartEventTradingRendererStrikesAvailabilityState strikesAvailabilityState = ChartEventTradingRendererStrikesAvailabilityState.NotAvailable;
 
         private List<ChartEventTradingRendererItem> items = new List<ChartEventTradingRendererItem>();
+
+        private readonly object itemsLock = new object();
         
         private readonly Chart chart;
 
@@ -323,23 +325,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         Call = call
                     };
 
-                    // A strike may have only one side, so each side subscribes on its own.
-                    // FreeResources undoes exactly these three subscriptions, and the two lists
-                    // must stay in step.
-                    if (put != null)
-                    {
-                        put.NewDayBar += this.OnNewDayBar;
-                        put.NewLast += this.OnNewLast;
-                        put.NewQuote += this.OnNewQuote;
-                    }
-                    
-                    if (call != null)
-                    {
-                        call.NewDayBar += this.OnNewDayBar;
-                        call.NewLast += this.OnNewLast;
-                        call.NewQuote += this.OnNewQuote;
-                    }
-
                     // The lambdas capture this strike's call and put, not the item, so a click
                     // always trades the symbol the level was built with. The account is read when
                     // the click happens, so a later account switch on the chart is honoured.
@@ -347,13 +332,35 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     item.NoZone.ClickAction = () => this.HandleZoneQuote(put);
                     item.YesCloseZone.ClickAction = () => HandleZoneClosePosition(call, this.chart.Model.Account);
                     item.NoCloseZone.ClickAction = () => HandleZoneClosePosition(put, this.chart.Model.Account);
-                    
-                    this.items.Add(item);
-                    // Checking cancellation inside the loop stops the task from adding to items
-                    // after a newer load has called FreeResources and started filling the list
-                    // again.
-                    if (cancellationToken.IsCancellationRequested)
-                        return;
+
+                    lock (this.itemsLock)
+                    {
+                        // Checking cancellation under the lock stops the task from adding to items
+                        // after a newer load has called FreeResources.
+                        if (cancellationToken.IsCancellationRequested)
+                            return;
+
+                        // A strike may have only one side, so each side subscribes on its own.
+                        // FreeResources undoes exactly these three subscriptions, and the two lists
+                        // must stay in step.
+                        if (put != null)
+                        {
+                            put.NewDayBar += this.OnNewDayBar;
+                            put.NewLast += this.OnNewLast;
+                            put.NewQuote += this.OnNewQuote;
+                        }
+
+                        if (call != null)
+                        {
+                            call.NewDayBar += this.OnNewDayBar;
+                            call.NewLast += this.OnNewLast;
+                            call.NewQuote += this.OnNewQuote;
+                        }
+
+                        // A new list is published for each item, so a list that other threads
+                        // iterate is never changed.
+                        this.items = new List<ChartEventTradingRendererItem>(this.items) { item };
+                    }
                 }
 
                 // Positions are matched only after every item exists, so the first draw of
@@ -387,7 +394,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         private void FreeResources()
         {
-            foreach (var strikeControl in this.items)
+            List<ChartEventTradingRendererItem> oldItems;
+            lock (this.itemsLock)
+            {
+                oldItems = this.items;
+                this.items = new List<ChartEventTradingRendererItem>();
+            }
+            foreach (var strikeControl in oldItems)
             {
                 if (strikeControl.Put != null)
                 {
@@ -403,7 +416,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     strikeControl.Call.NewQuote -= this.OnNewQuote;
                 }
             }
-            this.items.Clear();
         }
         
         public override void Draw(Graphics gr, ChartWindow window, ChartWindowsContainerBase windowsContainer, object advParams = null)
@@ -428,9 +440,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 
                 gr.SetClip(windowClientRectangle);
 
-                for (var index = 0; index < this.items.Count; index++)
+                var items = this.items;
+                for (var index = 0; index < items.Count; index++)
                 {
-                    ChartEventTradingRendererItem item = this.items[index];
+                    ChartEventTradingRendererItem item = items[index];
                     
                     int itemR = 8;
                     int itemY = (int) Math.Round(window.PointsConverter.GetScreenYFast(item.Price, bottom));
@@ -560,7 +573,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         {
                             string a2 = "Leverage";
                             var theoretical = 20.0 / item.Call.Ask;
-                            leverage = a2 + theoretical.ToString("{0:N1}");
+                            leverage = a2 + theoretical.ToString("N1");
                         }
                         else
                         {
@@ -600,7 +613,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         gr.FillRectangle(this.itemBodyBackgroundBrush, item.YesQuoteZone.Rectangle);
 
                         string yesButtonText;
-                        if (double.IsNaN(item.Call.Ask))
+                        if (item.Call == null || double.IsNaN(item.Call.Ask))
                         {
                             yesButtonText = TradingPlatform.BusinessLayer.loc._("n/a");
                         }
@@ -635,13 +648,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         gr.FillRectangle(this.itemBodyBackgroundBrush, item.NoQuoteZone.Rectangle);
 
                         string noButtonText;
-                        if (double.IsNaN(item.Put.Ask))
+                        if (item.Put == null || double.IsNaN(item.Put.Ask))
                         {
                             noButtonText = TradingPlatform.BusinessLayer.loc._("n/a");
                         }
                         else
                         {
-                            noButtonText = $"{item.Call.FormatPrice(item.Put.Ask)}{"  "}{(item.Put.QuotingCurrency ?? item.Put.Underlier.QuotingCurrency).Name}";
+                            noButtonText = $"{item.Put.FormatPrice(item.Put.Ask)}{"  "}{(item.Put.QuotingCurrency ?? item.Put.Underlier.QuotingCurrency).Name}";
                         }
                         gr.DrawString(noButtonText, this.generalBodyMessageFont, this.noButtonFontBrush, item.NoQuoteZone.Rectangle, Utils.StringFormatCenterCenter);
 
@@ -940,15 +953,15 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 Application.Instance.Notifications.ShowError("More then maximum value");
                 return;
             }
-            // The quantity must be an exact multiple of LotStep under floating-point %. For
-            // example, 1 with a step of 0.1 can leave a tiny non-zero remainder and be rejected.
-            if (this.OrderQuantity % symbol.LotStep != 0)
+            // The quantity must be an exact multiple of LotStep. Decimal % is used, so 1 with a
+            // step of 0.1 leaves no remainder.
+            if ((decimal)this.OrderQuantity % (decimal)symbol.LotStep != 0)
             {
                 Application.Instance.Notifications.ShowError("Quantity should contains by " + symbol.LotStep + " Lot");
                 return;
             }
 
-            var account = symbol.GetDefaultAccount();
+            var account = this.chart.Model.Account ?? symbol.GetDefaultAccount();
             var requestParameters = new PlaceOrderRequestParameters
             {
                 Account = account,
