@@ -1305,9 +1305,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // close, with equal room above and below.
             if (window.ScaleBehavior == ChartWindowScaleBehavior.AutoCentered && series.ChartScreenData.Count > 0)
             {
-                // Last(predicate) throws when every item is a hole; the null check after it is for
-                // a null item.
-                ChartCashItemSeriesCacheScreenData lastItem = series.ChartScreenData.Last(_ => !_.Hole);
+                // LastOrDefault(predicate) gives null when every item is a hole; the null check
+                // after it handles that case.
+                ChartCashItemSeriesCacheScreenData lastItem = series.ChartScreenData.LastOrDefault(_ => !_.Hole);
                 if (lastItem != null)
                 {
                     // Both branches compute the same midpoint. Example: open 10, close 12 gives
