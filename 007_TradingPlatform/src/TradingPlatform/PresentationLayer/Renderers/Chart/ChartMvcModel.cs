@@ -632,7 +632,7 @@ public class ChartMvcModel : MvcModelBase<ModelDataType>, ICustomizable
           if (container == null)
           {
             this.sessionsAssignedByInstrument = true;
-            container = this.Symbol.FindSessionsContainer();
+            container = this.Symbol?.FindSessionsContainer();
           }
           else
           {
