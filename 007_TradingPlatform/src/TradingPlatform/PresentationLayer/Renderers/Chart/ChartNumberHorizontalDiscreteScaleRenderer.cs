@@ -36,10 +36,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			// inverse is the tick count. For example, a step of 0.2 gives 5 ticks.
 			var countDraw = (int)(1 / CalcStep(1, 0, maxP, minP));
 
-			// Thinning divides by the full Series.Count, not by the in-range point count. For
-			// example, 100 values and 5 ticks give every 20th point, and a step of 1 or less keeps
-			// them all.
-			var step = Series.Count / countDraw;
+			// Thinning divides by the in-range point count. For example, 100 values and 5 ticks
+			// give every 20th point, and a step of 1 or less keeps them all.
+			var step = points.Count / countDraw;
 			if (step <= 1) return points;
 
 			var result  = new List<double>(Series.Count / step);
