@@ -358,17 +358,18 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;
             }
 
+            CancellationTokenSource welvanix;
             lock (syncRoot)
             {
                 // Cancelling the previous source under the lock means only the newest reload can
                 // publish its series; overlapping calls cannot both end up current.
                 this.reloadWelvanix?.Cancel();
                 this.reloadWelvanix = new CancellationTokenSource();
+                welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.reloadWelvanix.Token, externalCancellation);
             }
 
-            // reloadWelvanix is read after the lock is released, so a concurrent Reload may already
-            // have replaced it; the linked token then follows the newer source.
-            var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.reloadWelvanix.Token, externalCancellation);
+            // The linked token is created under the lock, so it always follows the source made by
+            // this call.
             var token = welvanix.Token;
 
             // Passing the token to Task.Run skips the start if it is already cancelled. The
