@@ -52,7 +52,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     indexList[i] = pointIndex;
                     pointIndex--;
-                    if (pointIndex < 0)
+                    if (pointIndex < -1)
                     {
                         indexList[i] = -1;
                     }
@@ -96,7 +96,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                     while (localTimeR < localTimeL)
                     {
-                        if (right >= cashItem.historicalData.Count)
+                        if (right + 1 >= cashItem.historicalData.Count)
                         {
                             break;
                         }
