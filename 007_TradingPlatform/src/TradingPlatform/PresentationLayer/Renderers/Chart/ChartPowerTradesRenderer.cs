@@ -181,6 +181,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			// Only one area stays flagged IsHovered, because the previous candidate is unflagged
 			// when a closer one is found.
 			float currentMinDistance = float.MaxValue;
+			if (_hoveredArea != null)
+				_hoveredArea.IsHovered = false;
 			_hoveredArea = null;
 
 			PowerTradesAreaDataSource currentSource = null;
