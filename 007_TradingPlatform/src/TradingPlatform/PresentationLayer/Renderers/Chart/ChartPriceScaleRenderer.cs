@@ -532,13 +532,15 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         // range, or that rounding stops from advancing, would otherwise keep the
                         // loop running on every repaint.
                         if (numOfIterations > 1000)
-                            return;
+                            break;
                     }
                 }
                 catch (Exception exc)
                 {
                     Core.Instance.Loggers.Log(exc);
                 }
+
+                gr.ResetClip();
 
                 // The switcher is drawn after the labels and clipped to the scale, so it covers
                 // any label under it at the top. The clip is reset afterwards for the renderers
@@ -1005,9 +1007,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 prefWidth = Math.Max(cachedWidth, prefWidth);
 
                 cachedWidth = prefWidth;
-                // This dereferences instrument even when it is null, and the outer catch in Draw
-                // does not cover this method.
-                lastInstrumentName = instrument.Name;
+                // The last name is kept while no instrument is assigned.
+                lastInstrumentName = instrument?.Name ?? lastInstrumentName;
             }
 
             return prefWidth;
