@@ -542,7 +542,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				clickedFlag = ZoneEventType.None;
 				return base.ProcessMouseUp(e);
 			}
-			return base.ProcessMouseDown(e);
+			return base.ProcessMouseUp(e);
 		}
 
 		public override bool ProcessMouseClick(ChartMouseNativeEventArgs e)
@@ -552,7 +552,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 				GetHoverZone(e.Location)?.ZoneAction?.Invoke();
 				return base.ProcessMouseClick(e);
 			}
-			return base.ProcessMouseDown(e);
+			return base.ProcessMouseClick(e);
 		}
 
 		public override void ProcessMouseLeave(NativeMouseEventArgs e)

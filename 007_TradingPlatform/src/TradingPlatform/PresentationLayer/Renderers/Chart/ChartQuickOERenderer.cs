@@ -439,7 +439,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     {
         if (e.Button != NativeMouseButtons.Left || !Visible)
         {
-            return base.ProcessMouseDown(e);
+            return base.ProcessMouseUp(e);
         }
         _dragState = 너낖.낒냎냛;
         return base.ProcessMouseUp(e);
@@ -449,7 +449,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     {
         if (e.Button != NativeMouseButtons.Left || !Visible)
         {
-            return base.ProcessMouseDown(e);
+            return base.ProcessMouseClick(e);
         }
         // No zone action runs while the drag state is still set to dragging.
         if (_dragState != 너낖.낒냎낧 && HoveredZone != null)

@@ -105,7 +105,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                 this.m_area = Rectangle.Empty;
             }
-            return base.ProcessMouseDown(e);
+            return base.ProcessMouseUp(e);
         }
         /// <summary>
         /// Draw selection area on passed graphics
