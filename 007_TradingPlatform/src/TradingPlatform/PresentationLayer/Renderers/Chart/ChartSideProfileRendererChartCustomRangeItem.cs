@@ -79,6 +79,7 @@ public class ChartSideProfileRendererChartCustomRangeItem : ChartSideProfileRend
         // Cancels any pending delayed reload so only the latest request goes on to base.Reload.
         cancellationTokenSrc?.Cancel();
         cancellationTokenSrc?.Dispose();
+        cancellationTokenSrc = null;
 
         // Checked after cancelling, so a disabled item or an empty chart also drops any reload
         // that is still waiting.
