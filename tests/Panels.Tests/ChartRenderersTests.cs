@@ -1,12 +1,40 @@
+using System.Drawing;
+using System.Reflection;
+using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace Panels.Tests;
 
-/// <summary>The side profile's custom range on a headless chart.</summary>
+/// <summary>The chart's spread renderer settings and the side profile's custom range on a headless chart.</summary>
 public class ChartRenderersTests
 {
+    private static Chart NewChart()
+        => (Chart)typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null)!;
+
+    private static string Marker(string name)
+        => (string)typeof(Chart).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.Strings")!.GetField(name)!.GetValue(null)!;
+
+    // The ask and bid text colours chosen on the spread's settings screen are the ones the renderer keeps.
+    [Fact]
+    public void Spread_renderer_keeps_the_text_colours_set_in_its_settings()
+    {
+        Headless.InstallApplication();
+        var chart = NewChart();
+        var renderer = (ChartSpreadRenderer)typeof(Chart).GetField("ChartSpreadRenderer", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(chart)!;
+        IList<SettingItem> Items() => (IList<SettingItem>)renderer.Settings.Single().Value;
+
+        var settings = renderer.Settings;
+        var items = (IList<SettingItem>)settings.Single().Value;
+        items.Single(i => i.Name == Marker("AskTextColor")).Value = Color.Red;
+        items.Single(i => i.Name == Marker("BidTextColor")).Value = Color.Lime;
+        renderer.Settings = settings;
+
+        Assert.Equal(Color.Red, Items().Single(i => i.Name == Marker("AskTextColor")).Value);
+        Assert.Equal(Color.Lime, Items().Single(i => i.Name == Marker("BidTextColor")).Value);
+    }
+
     // A custom range profile switched off, reloaded while off (as the chart reloads its profiles) and switched on again
     // starts its delayed reload instead of failing on the reload it cancelled before.
     [Fact]

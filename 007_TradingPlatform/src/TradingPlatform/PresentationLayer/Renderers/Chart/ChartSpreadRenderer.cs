@@ -411,7 +411,7 @@ public class ChartSpreadRenderer : ChartBaseRenderer
 
         // The clip spans from the window's left edge to the right and bottom of the main window's
         // price scale, so pointers and text may reach into the scale while lines stay within the
-        // chart. ResetClip at the end of Draw undoes this only when nothing returns in between.
+        // chart. ResetClip undoes this before Draw returns.
         gr.SetClip(new Rectangle(windowRectangle.Left, windowRectangle.Top, priceScaleRendererRectangle.Right - windowRectangle.Left, priceScaleRendererRectangle.Bottom - windowRectangle.Top));
         // This walks back from the newest bar and moves the right edge one XScale step left for
         // each hole. For example, with XScale 8, a right edge of 800 and two trailing holes,
@@ -533,6 +533,7 @@ public class ChartSpreadRenderer : ChartBaseRenderer
         // are not checked on this path.
         if (isTradingBasedAggr && double.IsNaN(signedSpread))
         {
+            gr.ResetClip();
             return;
         }
 
@@ -542,6 +543,7 @@ public class ChartSpreadRenderer : ChartBaseRenderer
             // top price is NaN, and for tick history also when the bottom price is NaN.
             if ((isTick && (double.IsNaN(lastAvailablePrice) || double.IsNaN(bottomAvailablePrice))) || double.IsNaN(lastAvailablePrice))
             {
+                gr.ResetClip();
                 return;
             }
         }
@@ -715,9 +717,9 @@ public class ChartSpreadRenderer : ChartBaseRenderer
                     // draw bid text
                     if (isTradingBasedAggr)
                     {
-                        // Outside Absolute mode, this label always uses the two-decimal percent
-                        // format, even in Log mode, where the marker text uses a reverted price.
-                        text = this.chart.cashItemSeriesSettings.DataType == ChartCashItemSeriesDataType.Absolute ? currentSymbol.FormatPrice(isNonBasisHistoryType ? bidPrice : askPrice, this.chart.Model) : (isNonBasisHistoryType ? bidPrice : askPrice).ToString("f2") + "%";
+                        // The top label shows the top marker's text: a price in Absolute and Log
+                        // modes, a percent in Relative mode.
+                        text = topPriceText;
 
                         gr.DrawString(text, this.additionalMarkersFont, isNonBasisHistoryType ? this.bidIndicatorBrush : this.askIndicatorBrush, windowRectangle.Right - gr.MeasureString(text, this.additionalMarkersFont).Width, (int)(isNonBasisHistoryType ? bidPriceScreenY : askPriceScreenY) + (isNonBasisHistoryType ? 2 : -(this.additionalMarkersFont.Height + 2)));
                     }
@@ -753,9 +755,9 @@ public class ChartSpreadRenderer : ChartBaseRenderer
     /// <param name="apply">Drawings will be redrawn if yes.</param>
     public override void ThemeChanged(bool apply)
     {
-        // Colours are reset from the theme only when Utils.ResetLayouts is set. Otherwise the
-        // user's colours stay, and the apply argument is not read.
-        if (!Utils.ResetLayouts)
+        // Colours are set from the theme on the first call and whenever Utils.ResetLayouts is set.
+        // Otherwise the user's colours stay, and the apply argument is not read.
+        if (!Utils.ResetLayouts && this.crossedSpreadBrush != null)
         {
             return;
         }
@@ -1033,15 +1035,14 @@ public class ChartSpreadRenderer : ChartBaseRenderer
                     this.LastTextIndicatorColor = (Color)item.Value;
                 }
 
-                // Reading uses the AskTextIndicatorColor and BidTextIndicatorColor keys, while the
-                // settings getter writes AskTextColor and BidTextColor, so text colours saved by
-                // the getter are not picked up under these names.
-                if (subValuesHolder.TryGetValue(Strings.AskTextIndicatorColor, out item))
+                // Text colours are read under the AskTextColor and BidTextColor keys that the
+                // settings getter writes.
+                if (subValuesHolder.TryGetValue(Strings.AskTextColor, out item))
                 {
                     this.AskTextIndicatorColor = (Color)item.Value;
                 }
 
-                if (subValuesHolder.TryGetValue(Strings.BidTextIndicatorColor, out item))
+                if (subValuesHolder.TryGetValue(Strings.BidTextColor, out item))
                 {
                     this.BidTextIndicatorColor = (Color)item.Value;
                 }

@@ -220,9 +220,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public override void ThemeChanged(bool applyToTable)
         {
             base.ThemeChanged(applyToTable);
-            // Brushes, fonts and the MA pen are rebuilt from the theme only when layouts are being
-            // reset.
-            if (!Utils.ResetLayouts)
+            // Brushes, fonts and the MA pen are built from the theme on the first call and rebuilt
+            // whenever layouts are being reset.
+            if (!Utils.ResetLayouts && this.upSolidBrush != null)
                 return;
             this.upSolidBrush = new SolidBrush(Color.FromArgb(50, Application.Instance.Themes.SelectedTheme.PrimaryTextColor));
             this.downSolidBrush = new SolidBrush(Color.FromArgb(50, Application.Instance.Themes.SelectedTheme.BuyColor));
