@@ -173,19 +173,19 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 }
                 else if (period >= Period.MONTH1)
                 {
-                    // The step in months is num2·60/43200. For example, step 5184000 s gives 2, so
+                    // The step in months is num2/60/43200. For example, step 5184000 s gives 2, so
                     // every even month is labelled.
-                    flag = dateTime.Month % (num2 * 60 / MinutesInMonth) == 0;
+                    flag = dateTime.Month % (num2 / 60 / MinutesInMonth) == 0;
                 }
                 else if (period >= Period.DAY1)
                 {
-                    // The step in days is num2·60/1440, the same as num2/86400. For example, step
+                    // The step in days is num2/60/1440, the same as num2/86400. For example, step
                     // 172800 gives 2, so days divisible by 2 are labelled.
-                    flag = dateTime.Day % (num2 * 60 / 1440) == 0;
+                    flag = dateTime.Day % (num2 / 60 / 1440) == 0;
                 }
                 else
                 {
-                    flag = dateTime.Day % (num2 * 60 / 1440) == 0 && chartCashItemSeriesCacheScreenData.DateSeparatorType == DateSeparatorType.Day;
+                    flag = dateTime.Day % (num2 / 60 / 1440) == 0 && chartCashItemSeriesCacheScreenData.DateSeparatorType == DateSeparatorType.Day;
                 }
                 if (flag)
                 {
