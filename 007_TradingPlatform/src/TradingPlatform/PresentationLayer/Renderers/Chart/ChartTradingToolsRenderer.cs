@@ -825,7 +825,7 @@ public sealed partial class ChartTradingToolsRenderer : ChartToolRenderer, ICurr
         if (!Chart.HasCorrectData)
             return false;
         // The hover is refreshed only when the hovered tool is not in light right-click state.
-        if (HoverTool != null && !HoverTool.RightClickTracker.IsLight)
+        if (HoverTool != null && (HoverTool.RightClickTracker == null || !HoverTool.RightClickTracker.IsLight))
         {
             ProcessHoverTool(e, e.Location.X, e.Location.Y);
         }
