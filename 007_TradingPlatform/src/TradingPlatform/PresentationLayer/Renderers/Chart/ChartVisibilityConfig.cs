@@ -35,14 +35,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 }
                 return items;
             }
-            // Loading appends to the current list without clearing it or checking for duplicates.
+            // Loading appends to the current list without clearing it, skipping ids already present.
             // Any setting whose name contains ChartId is read as an id.
             set
             {
                 SettingsHolder settings = new(value);
                 foreach (var item in settings.Values)
                 {
-                    if (item.Name.Contains(CHART_ID))
+                    if (item.Name.Contains(CHART_ID) && !this.HiddenChartIdList.Contains(item.GetValue<int>()))
                     {
                         this.HiddenChartIdList.Add(item.GetValue<int>());
                     }
