@@ -50,6 +50,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     this.cashSettings.showVolume = value;
                 if (value)
                 {
+                    this.Unsubscribe();
                     this.Subscribe();
                     this.Update();
                 }
