@@ -1,15 +1,31 @@
 using System.Drawing;
 using System.Reflection;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Native;
 using TradingPlatform.BusinessLayer.Utils;
+using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
+using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General;
 
 namespace Panels.Tests;
 
-/// <summary>The chart's spread renderer settings and the side profile's custom range on a headless chart.</summary>
+/// <summary>The chart's spread renderer settings, its wheel zoom and the side profile's custom range on a headless chart.</summary>
 public class ChartRenderersTests
 {
+    /// <summary>A command processor that only records the commands it is given.</summary>
+    public class RecordingProcessor : DispatchProxy
+    {
+        public readonly List<IChartCommand> Executed = new();
+
+        protected override object Invoke(MethodInfo targetMethod, object[] args)
+        {
+            if (targetMethod.Name == nameof(IChartCommandProcessor.ExecuteCommand))
+                this.Executed.Add((IChartCommand)args[0]);
+            return targetMethod.ReturnType.IsValueType && targetMethod.ReturnType != typeof(void) ? Activator.CreateInstance(targetMethod.ReturnType) : null;
+        }
+    }
+
     private static Chart NewChart()
         => (Chart)typeof(VolumeAnalysisAndObjectManagerTests).GetMethod("NewChart", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, null)!;
 
@@ -33,6 +49,21 @@ public class ChartRenderersTests
 
         Assert.Equal(Color.Red, Items().Single(i => i.Name == Marker("AskTextColor")).Value);
         Assert.Equal(Color.Lime, Items().Single(i => i.Name == Marker("BidTextColor")).Value);
+    }
+
+    // A wheel step smaller than a full notch (as touchpads send) zooms in when it goes up and out when it goes down.
+    [Fact]
+    public void Small_wheel_steps_zoom_in_up_and_out_down()
+    {
+        Headless.InstallApplication();
+        var processor = DispatchProxy.Create<IChartCommandProcessor, RecordingProcessor>();
+        var zoom = new ChartZoomRenderer(Headless.Create<IScrollableChart>(), processor, Headless.Create<IModifierKeys>(), null);
+
+        zoom.ProcessMouseWheel(new NativeMouseEventArgs(NativeMouseButtons.None, 0, 10, 10, 40));
+        zoom.ProcessMouseWheel(new NativeMouseEventArgs(NativeMouseButtons.None, 0, 10, 10, -40));
+
+        var executed = ((RecordingProcessor)(object)processor).Executed;
+        Assert.Collection(executed, c => Assert.IsType<ZoomInChartCommand>(c), c => Assert.IsType<ZoomOutChartCommand>(c));
     }
 
     // A custom range profile switched off, reloaded while off (as the chart reloads its profiles) and switched on again

@@ -129,9 +129,8 @@ public class ChartZoomRenderer : ChartBaseRenderer
 		// so Ctrl+Alt matches no branch.
 		if ((Utils.ChartMouseWheelAction == ChartMouseWheelAction.Zoom && this.modifierKeys.ModifierKeys == NativeModifierKeys.None) || (Utils.ChartMouseWheelActionCTRL == ChartMouseWheelAction.Zoom && this.modifierKeys.ModifierKeys == NativeModifierKeys.Control) || (Utils.ChartMouseWheelActionShift == ChartMouseWheelAction.Zoom && this.modifierKeys.ModifierKeys == NativeModifierKeys.Shift) || (Utils.ChartMouseWheelActionShiftCtrl == ChartMouseWheelAction.Zoom && this.modifierKeys.ModifierKeys == (NativeModifierKeys.Control | NativeModifierKeys.Shift)))
 		{
-			// The delta is divided by 120 with integer division, so a tick of less than 120 in
-			// either direction gives 0 and zooms out.
-			if (e.Delta / 120 > 0)
+			// Any positive delta zooms in; zero or a negative delta zooms out.
+			if (e.Delta > 0)
 			{
 				this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, isMainStep: false, stickToCursor: false));
 			}
@@ -144,7 +143,7 @@ public class ChartZoomRenderer : ChartBaseRenderer
 		// Same matching as above, but zooms around the cursor position instead of the chart.
 		if ((Utils.ChartMouseWheelAction == ChartMouseWheelAction.ZoomToCursor && this.modifierKeys.ModifierKeys == NativeModifierKeys.None) || (Utils.ChartMouseWheelActionCTRL == ChartMouseWheelAction.ZoomToCursor && this.modifierKeys.ModifierKeys == NativeModifierKeys.Control) || (Utils.ChartMouseWheelActionShift == ChartMouseWheelAction.ZoomToCursor && this.modifierKeys.ModifierKeys == NativeModifierKeys.Shift) || (Utils.ChartMouseWheelActionShiftCtrl == ChartMouseWheelAction.ZoomToCursor && this.modifierKeys.ModifierKeys == (NativeModifierKeys.Control | NativeModifierKeys.Shift)))
 		{
-			if (e.Delta / 120 > 0)
+			if (e.Delta > 0)
 			{
 				this.commandProcessor?.ExecuteCommand(new ZoomInChartCommand(this.chart, isMainStep: false, stickToCursor: true));
 			}
