@@ -83,11 +83,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
             drawing = DataCacheTool.Create(type);
             drawing.Settings = settings;
 
+            var originalId = drawingId;
+
             Execute();
 
-            if (drawingId != null && drawing is DataCacheTool tool)
+            if (originalId != null && drawing is DataCacheTool tool)
             {
-                tool.Id = drawingId;
+                tool.Id = originalId;
+                drawingId = originalId;
             }
         }
 
