@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
 {
     /// <summary>
     /// Switches the hovered or selected drawings between all intervals and intervals only. Undo
-    /// applies the opposite value, which assumes every drawing started with the other setting.
+    /// restores the value each drawing had before the command ran.
     /// </summary>
     public class SetDrawingsAvailabilityChartCommand : IChartCommand, ICheckable, IUndoRedo
     {
@@ -18,6 +18,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
         private readonly DrawingAvailability availability;
         private CompositeToolsCache chartDrawingsCollection;
         private int[] pastDrawingsIds;
+        private DrawingAvailability[] pastAvailabilities;
         private Chart_IDrawing[] pastDrawings;
 
         /// <summary>
@@ -51,6 +52,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
                 // IdNumbers are stored rather than objects so Undo can find the drawings again on
                 // the chart.
                 pastDrawingsIds = drawings.Select(a => a.dataCacheTool.IdNumber).ToArray();
+                pastAvailabilities = drawings.Select(a => a.dataCacheTool.Availability).ToArray();
                 SetDrawingsAvailabilityForDrawings(drawings.Select(a => a.dataCacheTool), availability);
             }
         }
@@ -77,8 +79,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Drawings
             // here.
             pastDrawings = pastDrawingsIds.Select(id => chart.ToolsRenderer.AllTools.FirstOrDefault(a => a.dataCacheTool.IdNumber == id)).
                 Where(a => a != null).Select(a => a.dataCacheTool).OfType<Chart_IDrawing>().ToArray();
-            // The opposite value is applied, e.g. undoing IntervalsOnly sets AllIntervals.
-            SetDrawingsAvailabilityForDrawings(pastDrawings, availability == DrawingAvailability.AllIntervals ? DrawingAvailability.IntervalsOnly : DrawingAvailability.AllIntervals);
+            // Each drawing found gets back the value it had before the command ran.
+            for (int i = 0; i < pastDrawingsIds.Length; i++)
+            {
+                var id = pastDrawingsIds[i];
+                if (chart.ToolsRenderer.AllTools.FirstOrDefault(a => a.dataCacheTool.IdNumber == id)?.dataCacheTool is Chart_IDrawing drawing)
+                    chartDrawingsCollection.SetDrawingAvailability(drawing, pastAvailabilities[i]);
+            }
         }
 
         public bool CanRedo()
