@@ -19,12 +19,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.Vie
         public bool IsActive => chart?.SymbolDescOnChartRenderer?.Visible ?? false;
 
         /// <summary>
-        /// Visibility and enablement follow the quick order entry renderer, not the description
-        /// renderer that Execute toggles.
+        /// Visibility and enablement follow the description renderer that Execute toggles.
         /// </summary>
-        public bool Visible => chart?.QuickOERenderer != null;
+        public bool Visible => chart?.SymbolDescOnChartRenderer != null;
 
-        public bool Enabled => chart?.QuickOERenderer != null;
+        public bool Enabled => chart?.SymbolDescOnChartRenderer != null;
 
         public string VisualName => "Show description";
 
