@@ -7,10 +7,11 @@ using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General;
+using TradingPlatform.PresentationLayer.Renderers.Chart.Commands.Overlays;
 
 namespace Panels.Tests;
 
-/// <summary>The chart's spread renderer settings, its wheel zoom and the side profile's custom range on a headless chart.</summary>
+/// <summary>The chart's spread renderer settings, its wheel zoom, its overlay settings command and the side profile's custom range on a headless chart.</summary>
 public class ChartRenderersTests
 {
     /// <summary>A command processor that only records the commands it is given.</summary>
@@ -64,6 +65,24 @@ public class ChartRenderersTests
 
         var executed = ((RecordingProcessor)(object)processor).Executed;
         Assert.Collection(executed, c => Assert.IsType<ZoomInChartCommand>(c), c => Assert.IsType<ZoomOutChartCommand>(c));
+    }
+
+    // The overlay settings screen adds the overlay through the callback it was given, also after the chart's menu has
+    // disposed the command that opened it.
+    [Fact]
+    public void Overlay_settings_callback_adds_the_overlay_after_the_command_is_disposed()
+    {
+        Headless.InstallApplication();
+        var chart = NewChart();
+        var overlay = new ChartOverlay(chart, chart.ChartHistoryType);
+        var command = new ShowOverlaySettingsChartCommand(overlay);
+
+        command.Execute();
+        var open = Headless.Commands.OfType<ApplicationCommandOpenPlugin>().Last(c => c.Parameters?.ContainsValue(overlay) == true);
+        command.Dispose();
+        open.Parameters.Values.OfType<Action>().Single()();
+
+        Assert.Contains(overlay, chart.Overlays);
     }
 
     // A custom range profile switched off, reloaded while off (as the chart reloads its profiles) and switched on again

@@ -36,9 +36,8 @@ public class ShowOverlaySettingsChartCommand : IChartCommand
 
     private void AddOverlaySymbol(ChartOverlay overlay)
     {
-        // The overlay is taken from the captured argument, but _overlay is what gets added. After
-        // Dispose that argument is null.
-        overlay.Chart.AddOverlaySymbol(_overlay, true, false);
+        // The overlay captured by Execute is added, so the callback still works after Dispose.
+        overlay.Chart.AddOverlaySymbol(overlay, true, false);
     }
 
     public void Dispose()
