@@ -9,9 +9,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.VolumeAnaly
         private TradingPlatform.PresentationLayer.Renderers.Chart.Chart chart;
 
         /// <summary>
-        /// Inverted: the item reads as checked while the chart is not in max view.
+        /// Checked while the chart is out of max view (the cluster POC close-up), where the switch
+        /// leads back to max view; false once the command is disposed.
         /// </summary>
-        public bool IsActive => !chart.IsClusterMaxView();
+        public bool IsActive => chart != null && !chart.IsClusterMaxView();
 
         public ClusterMaxViewChartCommand(TradingPlatform.PresentationLayer.Renderers.Chart.Chart chart)
         {
