@@ -169,9 +169,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			// back to data X.
 			if (tpaTool.tpaStrategy.Settings.GetItemByName(TPAStrategy.Inputs.StrategyPosition.Get()) is SettingItemDouble strategyPosition && (double)strategyPosition.Value == 0d)
 			{
-				// Needs history to hold at least one bar; OnLoadHistoryFinish checks that the
-				// series and cash item exist before calling this.
-				long firstX = chart.MainCashItemSeries.CashItem.historicalData[0, SeekOriginHistory.Begin].TicksLeft;
+				// Needs history to hold at least one bar; positioning is skipped until it does.
+				if (chart.MainCashItemSeries?.CashItem?.historicalData == null || chart.MainCashItemSeries.CashItem.historicalData.Count == 0)
+					return;
+				var firstItem = chart.MainCashItemSeries.CashItem.historicalData[0, SeekOriginHistory.Begin];
+				if (firstItem == null)
+					return;
+				long firstX = firstItem.TicksLeft;
 				long secondX = (long)chart.MainWindow.PointsConverter.GetDataX(chart.MainWindow.PointsConverter.GetScreenX(firstX) + 80);
 
 				tpaTool.Points[0][0] = firstX;
