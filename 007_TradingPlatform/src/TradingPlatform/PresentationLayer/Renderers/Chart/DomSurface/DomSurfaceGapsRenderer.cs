@@ -81,7 +81,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
                         string gapText;
                         // With no following item, or when the gap is the newest item in history,
                         // there is no next time to measure, so the no-ticks label is used.
-                        if ((i + 1 < chartScreenData.Count && chartScreenData[i + 1].HistoryItem == null) || (cashItem.CashItem.historicalData.Count > 0 && (DomSurfaceHistoryItem)cashItem.CashItem.historicalData[0, SeekOriginHistory.End] == evnorix))
+                        if ((i + 1 >= chartScreenData.Count || chartScreenData[i + 1].HistoryItem == null) || (cashItem.CashItem.historicalData.Count > 0 && (DomSurfaceHistoryItem)cashItem.CashItem.historicalData[0, SeekOriginHistory.End] == evnorix))
                         {
                             gapText = this.GapNoTicksString;
                         }
