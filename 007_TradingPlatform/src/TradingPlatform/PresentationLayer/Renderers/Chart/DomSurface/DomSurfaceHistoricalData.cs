@@ -178,6 +178,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
                     CutItems(this.Count - MaxPointCount);
 
                     cutCount = countBefore - Count;
+
+                    // The cut removes the oldest items, which are the back-loaded history.
+                    loadedHistoryCount = Math.Max(0, loadedHistoryCount - cutCount);
                 }
             }
 
@@ -679,18 +682,18 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
                 IList<IHistoryItem> quoteHistory = null;
                 IList<IHistoryItem> lastHistory = null;
 
-                if (metadata.AllowedHistoryTypesHistoryAggregationTick.Contains(HistoryType.Last))
-                {
-                    quoteHistory = RequestHistory(HistoryType.Last, toTimeEndq);
-                }
-
                 if (metadata.AllowedHistoryTypesHistoryAggregationTick.Contains(HistoryType.BidAsk))
                 {
-                    lastHistory = RequestHistory(HistoryType.BidAsk, toTimeC);
+                    quoteHistory = RequestHistory(HistoryType.BidAsk, toTimeEndq);
+                }
+
+                if (metadata.AllowedHistoryTypesHistoryAggregationTick.Contains(HistoryType.Last))
+                {
+                    lastHistory = RequestHistory(HistoryType.Last, toTimeC);
                 }
 
                 // The constructor's first argument is the bid/ask history and its second is the
-                // trade history. quoteHistory holds trades and lastHistory holds bid/ask, so the
+                // trade history. quoteHistory holds bid/ask and lastHistory holds trades, so the
                 // order here matches. Missing history types become empty lists.
                 var domHistory = new 너.너나(quoteHistory ?? new List<IHistoryItem>(), lastHistory ?? new List<IHistoryItem>(), default);
                 var history = domProcessor.AggregateHistory(domHistory);
