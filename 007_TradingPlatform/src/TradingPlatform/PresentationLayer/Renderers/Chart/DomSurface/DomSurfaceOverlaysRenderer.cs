@@ -61,9 +61,9 @@ public class DomSurfaceOverlaysRenderer : ChartBaseRenderer
 					num4 = Math.Min(price, num4);
 				}
 
-				// Pixels per price unit over the visible range; if all prices are equal this
-				// divides by zero.
-				double num6 = (double)rectangle.Height / (num3 - num4);
+				// Pixels per price unit over the visible range; if all prices are equal the
+				// scale is zero and the line lies at the bottom.
+				double num6 = (num3 == num4) ? 0.0 : (double)rectangle.Height / (num3 - num4);
 				int index = historicalData.Count - 1;
 				HistoryItemLast historyItemLast = (HistoryItemLast)historicalData[index, SeekOriginHistory.Begin];
 				double price2 = historyItemLast.Price;
