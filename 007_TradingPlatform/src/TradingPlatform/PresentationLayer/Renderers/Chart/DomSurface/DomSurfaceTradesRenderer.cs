@@ -102,9 +102,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 						DomSurfaceHistoryItem DomSurfaceHistoryItem = chartScreenData[i].HistoryItem as DomSurfaceHistoryItem;
 						if (DomSurfaceHistoryItem != null && !DomSurfaceHistoryItem.Gap)
 						{
-							// The line starts at the symbol's current Last so it joins the live
-							// price to the newest traded item.
-							if (LastLine.Count == 0)
+							// When the symbol has a last price, the line starts at it so it joins
+							// the live price to the newest traded item.
+							if (LastLine.Count == 0 && chartRendererDrawingAdvancedParams.Symbol != null && !chartRendererDrawingAdvancedParams.Symbol.Last.IsNanOrDefault())
 								LastLine.Add(new PointF(x, (int)pConv.GetScreenY(chartRendererDrawingAdvancedParams.Symbol.Last)));
 							if (DomSurfaceHistoryItem.Last > 0.0)
 							{
