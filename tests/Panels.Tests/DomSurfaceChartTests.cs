@@ -208,4 +208,57 @@ public class DomSurfaceChartTests
         Assert.Equal(1, chart.Model.CustomTickSize);
         Assert.Equal(1, asked);
     }
+
+    // At one pixel a column the volume strip sums the snapshots of each five base intervals into one bar, drawn in the
+    // column of the group's oldest snapshot; the oldest group on screen (the first quote with the trades after it) too.
+    [Fact]
+    public void Volume_bars_stand_in_the_columns_of_their_groups()
+    {
+        var connection = Connect("dom surface volume");
+        try
+        {
+            var vendor = (DomSurfaceTestVendor)connection.Vendor;
+            vendor.SendSymbol("DSV1");
+            var symbol = connection.BusinessObjects.GetSymbol("DSV1");
+            var chart = NewChart();
+            chart.Model.Symbol = symbol;
+            chart.RefreshChart();
+            DomSurfaceHistoricalData history = null;
+            for (int i = 0; i < 1200 && (history = chart.MainCashItemSeries?.CashItem?.historicalData as DomSurfaceHistoricalData) == null; i++)
+                Thread.Sleep(50);
+            Assert.NotNull(history);
+
+            var time = DateTime.UtcNow.AddHours(1);
+            vendor.SendQuote("DSV1", 99.5, 100.5, time);
+            for (int i = 1; i <= 40; i++)
+                vendor.SendTrade("DSV1", 100, 1 + i % 4, time.AddSeconds(i));
+            // added as the DOM surface panel adds it
+            var volume = new DomSurfaceVolumeRenderer();
+            chart.MainWindow.Renderers.Add(volume);
+            var color = Color.FromArgb(255, 10, 250, 10);
+            volume.Settings = [new SettingItemBoolean("Visible", true), new SettingItemColor("BarsColorUp", color), new SettingItemColor("BarsColorDown", color)];
+
+            chart.OnResize();
+            chart.MainWindow.CheckAndSetXScale(1);
+            using var bitmap = new Bitmap(600, 400);
+            using (var graphics = Graphics.FromImage(bitmap))
+                typeof(DomSurfaceChart).GetMethod("DrawBitmap", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(chart, [graphics]);
+
+            // the columns as the chart lays them out: the newest screen item's column ends at the window's right edge;
+            // a bar is four pixels wide (five columns less one)
+            var client = chart.MainWindow.ClientRectangle;
+            var screen = chart.MainCashItemSeries.ChartScreenData;
+            Assert.Equal(1, chart.MainWindow.XScale);
+            var expected = Enumerable.Range(0, screen.Count).Where(i => screen[i].HistoryItem is DomSurfaceHistoryItem)
+                .GroupBy(i => screen[i].BaseIntervalIndex / 5)
+                .Where(g => g.Sum(i => ((DomSurfaceHistoryItem)screen[i].HistoryItem).LastSize) > 0)
+                .SelectMany(g => Enumerable.Range(client.Right - (screen.Count - g.Min()), 4)).Where(x => x >= client.Left && x < client.Right).Order();
+            var drawn = Enumerable.Range(client.Left, client.Width).Where(x => Enumerable.Range(client.Top, client.Height).Any(y => bitmap.GetPixel(x, y) is var p && p.G > 240 && p.R < 20 && p.B < 20));
+            Assert.Equal(expected, drawn);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }

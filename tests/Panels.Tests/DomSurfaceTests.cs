@@ -4,7 +4,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 
 namespace Panels.Tests;
 
-/// <summary>A market for the DOM surface tests: it sends a symbol, its quotes and its book.</summary>
+/// <summary>A market for the DOM surface tests: it sends a symbol, its quotes, its trades and its book.</summary>
 public class DomSurfaceTestVendor : Vendor
 {
     public const string VENDOR_NAME = "Panels DOM surface test vendor";
@@ -14,6 +14,8 @@ public class DomSurfaceTestVendor : Vendor
     public void SendSymbol(string id) => this.PushMessage(new MessageSymbol(id) { Name = id, TickSize = 0.5, HistoryType = HistoryType.BidAsk });
 
     public void SendQuote(string id, double bid, double ask, DateTime time) => this.PushMessage(new Quote(id, bid, 1, ask, 1, time));
+
+    public void SendTrade(string id, double price, double size, DateTime time) => this.PushMessage(new Last(id, price, size, time));
 
     public void SendBook(string id, (double Price, double Size)[] bids, (double Price, double Size)[] asks)
     {

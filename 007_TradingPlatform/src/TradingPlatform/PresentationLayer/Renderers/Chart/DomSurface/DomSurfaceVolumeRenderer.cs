@@ -152,8 +152,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 				gr.SetClip(clientRectangle);
 				var plotAreaHeight = clientRectangle.Bottom;
 				float barMaxHeight = clientRectangle.Height * BarHeightPMax / (float)100;
-				// Starts one column right of the edge because xb is decremented before use.
-				var xb = clientRectangle.Right + x;
+				// xb is decremented before use, so the newest item's column starts at Right - XScale.
+				var xb = clientRectangle.Right;
 				maxSize1 = 0.0;
 				maxSize2 = 0.0;
 				maxSize3 = 0.0;
@@ -161,22 +161,21 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 				Rectangle r = new Rectangle();
 				r.Width = __barWidth;
 				// Second pass walks right to left. A group is drawn when the next group starts, at
-				// the x of that next item, so bars are shifted one column and the last group
-				// walked is never drawn.
-				for (var i = chartScreenData.Count - 1; i >= 0; i--)
+				// the x of its own leftmost item; one extra step past the end draws the last group
+				// walked.
+				for (var i = chartScreenData.Count - 1; i >= -1; i--)
 				{
-					var v = chartScreenData[i];
+					var v = chartScreenData[Math.Max(i, 0)];
 					xb -= x;
 					var historyItem = v.HistoryItem as DomSurfaceHistoryItem;
-					if (historyItem == null)
+					if (historyItem == null && i >= 0)
 						continue;
 					var newBaseIntervalIndex = v.BaseIntervalIndex / currentAggregation;
-					if (currentAggregation == 1 || newBaseIntervalIndex != prevIndex2 && prevIndex2 != -1)
+					if (prevIndex2 != -1 && (i < 0 || currentAggregation == 1 || newBaseIntervalIndex != prevIndex2))
 						reset = true;
 					else
 						reset = false;
 					prevIndex2 = newBaseIntervalIndex;
-					r.X = xb;
 					if (reset)
 					{
 						switch (VolumeDrawMode)
@@ -296,6 +295,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 						maxSize2 = 0.0;
 						maxSize3 = 0.0;
 					}
+					if (i < 0)
+						break;
+					r.X = xb;
 					maxSize1 += historyItem.LastSize;
 					if (groupedModel)
 					{
