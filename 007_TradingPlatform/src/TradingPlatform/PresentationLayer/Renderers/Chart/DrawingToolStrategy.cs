@@ -193,7 +193,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
       // This grows the list only when the index is exactly one past the last point and the maximum
       // is not reached, so repeated calls add nothing.
-      if (index == this._currentTool.PointLevel && index + 1 < this._currentTool.MaxPointsCount)
+      if (index == this._currentTool.PointLevel && index < this._currentTool.MaxPointsCount)
         this._currentTool.AddMorePoints(1);
     }
 
