@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer.Utils;
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
     /// <summary>
-    /// Renders a vertical line at the base price.
+    /// Renders a horizontal line at the base price.
     /// </summary>
     public class EvnorixBasePriceLineRenderer : ChartBaseRenderer
     {
@@ -60,12 +60,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;            
 
             Rectangle windowRect = window.ClientRectangle;
-            // The base price is converted on the X axis, so the marker is vertical.
-            int zeroLine = (int)window.PointsConverter.GetScreenX(basePrice);
+            // The base price is converted on the Y axis, so the marker is horizontal.
+            int zeroLine = (int)window.PointsConverter.GetScreenY(basePrice);
 
             // Draws only when the line falls inside the client area, inclusive of both edges.
-            if (windowRect.X <= zeroLine && zeroLine <= windowRect.Right)
-                gr.DrawLine(pen, zeroLine, windowRect.Top, zeroLine, windowRect.Bottom);
+            if (windowRect.Y <= zeroLine && zeroLine <= windowRect.Bottom)
+                gr.DrawLine(pen, windowRect.Left, zeroLine, windowRect.Right, zeroLine);
         }
     }
 }
