@@ -51,11 +51,11 @@ public class FibonacciFansToolView : ToolView
           
 
             // Screen position of the level on the trend line, interpolated from the two anchors by
-            // (90 - Level) percent; Level 40 gives the point halfway between them (factor 0.5).
-            double y = screenPoints[0][1] + (screenPoints[1][1] - screenPoints[0][1]) * (90 - levels.Level) / 100.0;
+            // (100 - Level) percent; Level 50 gives the point halfway between them (factor 0.5).
+            double y = screenPoints[0][1] + (screenPoints[1][1] - screenPoints[0][1]) * (100 - levels.Level) / 100.0;
             // Same interpolation in price units, so the far end can be extended in price space and
             // converted with the chart's current scale.
-            double screenY = points[0][1] + (points[1][1] - points[0][1]) * (90 - levels.Level) / 100.0;
+            double screenY = points[0][1] + (points[1][1] - points[0][1]) * (100 - levels.Level) / 100.0;
 
             //rightY есть точка пересечения лучей
             billetY[i] = y;
@@ -214,7 +214,7 @@ public class FibonacciFansToolView : ToolView
         FibonacciLevelOptions[] levelsOptions = (dataCacheTool as FibonacciFansDataCacheTool).levelsOptions;
         foreach (FibonacciLevelOptions levelOption in levelsOptions)
         {
-            if (levelOption != null && IsSelectedLineWithRay(new Point(screenPoints[0][0], screenPoints[0][1]), new Point(screenPoints[1][0] + 20*(screenPoints[1][0]-screenPoints[0][0]), levelOption.screenPoints[0]), screenRect, x, y))
+            if (levelOption != null && levelOption.IsEnabled && levelOption.screenPoints != null && IsSelectedLineWithRay(new Point(screenPoints[0][0], screenPoints[0][1]), new Point(screenPoints[1][0] + 20*(screenPoints[1][0]-screenPoints[0][0]), levelOption.screenPoints[0]), screenRect, x, y))
             {
                 return true;
             }

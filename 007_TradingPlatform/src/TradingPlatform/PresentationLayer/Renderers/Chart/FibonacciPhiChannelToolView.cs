@@ -31,7 +31,7 @@ public class FibonacciPhiChannelToolView : ToolView
         FibonacciLevelOptions[] levelsOptions = (dataCacheTool as FibonacciPhiChannelDataCacheTool).levelsOptions;
         foreach (FibonacciLevelOptions levelOption in levelsOptions)
         {
-            if (IsSelectedLineWithRay(new Point(levelOption.screenPoints[0], levelOption.screenPoints[1]),
+            if (levelOption.IsEnabled && levelOption.screenPoints != null && IsSelectedLineWithRay(new Point(levelOption.screenPoints[0], levelOption.screenPoints[1]),
                                       new Point(levelOption.screenPoints[2], levelOption.screenPoints[3]), screenRect, x,
                                       y))
             {

@@ -326,8 +326,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             foreach (var level in levelsOptions)
             {
-                // Throws if a level has never been drawn and has null screenPoints.
-                if (IsSelectedLineWithRay(new Point(level.screenPoints[0], level.screenPoints[1]), new Point(level.screenPoints[2], level.screenPoints[1]), screenRect, x, y))
+                // Hidden levels and levels never drawn (null screenPoints) are skipped.
+                if (IsLevelVisible(level) && level.screenPoints != null && IsSelectedLineWithRay(new Point(level.screenPoints[0], level.screenPoints[1]), new Point(level.screenPoints[2], level.screenPoints[1]), screenRect, x, y))
                     return true;
             }
 

@@ -293,10 +293,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <returns>True if user drawing tool was selected</returns>
         public override bool IsSelectCheck(int x, int y, Rectangle screenRect)
         {
-            // Levels not yet drawn have null screenPoints and are skipped.
+            // Hidden levels and levels not yet drawn (null screenPoints) are skipped.
             foreach (var level in (dataCacheTool as FibonacciRetracementDataCacheTool).levelsOptions)
             {
-                if (level.screenPoints != null && IsSelectedLineWithRay(new Point(level.screenPoints[0], level.screenPoints[1]), new Point(level.screenPoints[2], level.screenPoints[1]), screenRect, x, y)) { return true; }
+                if (IsLevelVisible(level) && level.screenPoints != null && IsSelectedLineWithRay(new Point(level.screenPoints[0], level.screenPoints[1]), new Point(level.screenPoints[2], level.screenPoints[1]), screenRect, x, y)) { return true; }
             }
             // The diagonal between the two anchors also selects the tool; the distance is squared
             // and compared to HitTestSize.

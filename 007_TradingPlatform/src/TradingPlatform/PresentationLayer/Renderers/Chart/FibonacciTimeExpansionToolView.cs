@@ -154,7 +154,7 @@ public class FibonacciTimeExpansionToolView : ToolView
             FibonacciLevelOptions fibonacciLevelOptions = array[i];
             // Compares a squared distance with HitTestSize directly, so HitTestSize acts as a
             // squared pixel radius.
-            if (fibonacciLevelOptions.screenPoints != null && ChartMath.CalcDistanceSqrFromPointToLine(new int[2] { fibonacciLevelOptions.screenPoints[0], fibonacciLevelOptions.screenPoints[1] }, new int[2] { fibonacciLevelOptions.screenPoints[2], fibonacciLevelOptions.screenPoints[3] }, x, y) <= (double)dataCacheTool.HitTestSize)
+            if (fibonacciLevelOptions.IsEnabled && fibonacciLevelOptions.screenPoints != null && ChartMath.CalcDistanceSqrFromPointToLine(new int[2] { fibonacciLevelOptions.screenPoints[0], fibonacciLevelOptions.screenPoints[1] }, new int[2] { fibonacciLevelOptions.screenPoints[2], fibonacciLevelOptions.screenPoints[3] }, x, y) <= (double)dataCacheTool.HitTestSize)
             {
                 return true;
             }
