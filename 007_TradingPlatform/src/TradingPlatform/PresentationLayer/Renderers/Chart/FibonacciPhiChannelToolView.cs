@@ -165,10 +165,10 @@ public class FibonacciPhiChannelToolView : ToolView
                     Y2middleLine = YmiddleLine + (X2middleLine - XmiddleLine) * (y2 - y) / (x2 - x);
                 }
 
-                // With Y = y - dy and X = x - dx, subtracting them shifts by the vector again, so
-                // level 1 lands at twice the offset; screenPoints and drawing share this shift.
-                double Y = y - dy;
-                double X = x - dx;
+                // No offset: each level line stays where it is computed, and screenPoints match
+                // the drawing.
+                double Y = 0;
+                double X = 0;
 
                 // Saved in screen pixels for IsSelectCheck.
                 levelOption.screenPoints = new int[] { (int)(XmiddleLine - X), (int)(YmiddleLine - Y), (int)(X2middleLine - X), (int)(Y2middleLine - Y) };
