@@ -70,7 +70,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     points.Add(new Point((int)ww.PointsConverter.GetScreenX(list[j][0]), (int)ww.PointsConverter.GetScreenY(list[j][1])));
                 }
-                Pen drawSelectedPen = dataCacheTool.PenHighlight;
                 // The spiral is drawn only with more than four screen points.
                 if (points.Count > 4)
                 {
@@ -78,7 +77,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     {
                         g.DrawCurve(dataCacheTool.PenHalo, points.ToArray());
                     }
-                    g.DrawCurve(drawSelectedPen, points.ToArray());
+                    g.DrawCurve(drawPen, points.ToArray());
                 }
             }
 
