@@ -44,7 +44,7 @@ public class GannFanToolView : ToolView
         double[][] array = levelLines;
         foreach (double[] array2 in array)
         {
-            if (IsSelectedLineWithRay(new Point((int)array2[0], (int)array2[1]), new Point((int)array2[2], (int)array2[3]), screenRect, x, y))
+            if (array2 != null && IsSelectedLineWithRay(new Point((int)array2[0], (int)array2[1]), new Point((int)array2[2], (int)array2[3]), screenRect, x, y))
             {
                 return true;
             }
