@@ -107,7 +107,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 }
             }
 
-            return true;
+            return min <= max;
         }
 
         /// <summary>
