@@ -116,6 +116,33 @@ public class ChartInfoTests
         Assert.True(Get<Rectangle>(line, "Bounds").Width < shown);
     });
 
+    private sealed class Priority(string id, int sortIndex) : IVisualPriority
+    {
+        public string Id => id;
+        public bool Visible { get; set; } = true;
+        public int SortIndex { get; set; } = sortIndex;
+        public int RowIndex { get; set; }
+        public string Name => id;
+    }
+
+    // Mended: the order a tick chart's priorities dialog reports applies (its trade-count items were missing from the
+    // renderer's items, and the items were looked up by their long name, not the priority id the dialog reports: a null
+    // reference); an intraday chart lists the day high beside the other day items.
+    [Fact]
+    public void A_tick_charts_item_order_applies_and_an_intraday_chart_lists_the_day_high() => ChartPanelClassTests.Branded(() =>
+    {
+        var (chart, _) = LoadedChartItems("CHI6");
+        var lists = (System.Collections.IDictionary)typeof(InfoWindowRenderer).GetField("itemsByShowingType", BindingFlags.Instance | BindingFlags.NonPublic)!.GetValue(chart.InfoWindowRenderer)!;
+        var ticks = (System.Collections.IList)lists[InfoWindowShowingType.TicksAbsoluteChart]!;
+        var total = ticks.Cast<IVisualPriority>().Single(i => i.GetType().Name == "TotalTradesCountItem");
+
+        try { typeof(InfoWindowRenderer).GetMethod("ApplyVisualPriorities", BindingFlags.Instance | BindingFlags.NonPublic)!.Invoke(chart.InfoWindowRenderer, [new List<IVisualPriority> { new Priority(total.Id, -1) }]); }
+        catch (TargetInvocationException e) { throw e.InnerException!; }
+
+        Assert.Same(total, ticks[0]);
+        Assert.Contains(((System.Collections.IList)lists[InfoWindowShowingType.IntradayAbsoluteChart]!).Cast<object>(), i => i.GetType().Name == "DayHighItem");
+    });
+
     // The info window attached to the cursor stands beside the last mouse position, left of it near the right edge.
     [Fact]
     public void The_cursor_attached_info_window_stands_beside_the_mouse() => ChartPanelClassTests.Branded(() =>

@@ -302,14 +302,14 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 		allItems = new List<InfoWindowItem>() {
 			openPriceItem, closePriceItem, volumeItem, bidVolumeItem, askVolumeItem, deltaItem, cvdItemItem, volumeItemItem, obv, openInterest, dailyChange, dailyChangePercent,
 			spreadItem, avgBidPriceItem, avgAskPriceItem,
-			bidTradesCountItem,
+			bidTradesCountItem, askTradesCountItem, totalTradesCountItem,
 			dayHighItem, dayLowItem, dayOpenItem, dayVolumeItem, vwap1Item, vwap2Item, vwap3Item, vwap4Item, vwap5Item};
 		itemsByShowingType = new Dictionary<InfoWindowShowingType, List<InfoWindowItem>>
 		{
 			{ InfoWindowShowingType.IntradayAbsoluteChart, new List<InfoWindowItem>() { openPriceItem, closePriceItem, volumeItem, bidVolumeItem, askVolumeItem, deltaItem, cvdItemItem, volumeItemItem, obv, openInterest, dailyChange, dailyChangePercent,
 			 spreadItem, avgBidPriceItem, avgAskPriceItem,
 			bidTradesCountItem,
-			dayLowItem, dayOpenItem, dayVolumeItem, vwap1Item, vwap2Item, vwap3Item, vwap4Item, vwap5Item} },
+			dayHighItem, dayLowItem, dayOpenItem, dayVolumeItem, vwap1Item, vwap2Item, vwap3Item, vwap4Item, vwap5Item} },
 			{ InfoWindowShowingType.TicksAbsoluteChart, new List<InfoWindowItem>() { openPriceItem, closePriceItem, volumeItem, bidVolumeItem, askTradesCountItem, totalTradesCountItem} },
 			{ InfoWindowShowingType.LastChart, new List<InfoWindowItem>() { openPriceItem, closePriceItem, volumeItem, bidVolumeItem,
 			dayHighItem, dayLowItem, dayOpenItem, dayVolumeItem} }
@@ -971,7 +971,8 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 	#endregion
 
 	/// <summary>
-	/// Each priority is matched to an item by Id, so every Id passed in must exist in allItems.
+	/// Each priority is matched to an item by its IVisualPriority Id, so every Id passed in must
+	/// exist in allItems.
 	/// Order, row and visibility are copied, and the shared lists are then re-sorted.
 	/// </summary>
 	private void ApplyVisualPriorities(IEnumerable<IVisualPriority> priorities)
@@ -981,7 +982,7 @@ public class InfoWindowRenderer : ChartBaseRenderer, ICurrentAccount, ICurrentSy
 
 		foreach (var item in priorities.ToList())
 		{
-			var infoItem = allItems.Find(x => x.Id == item.Id);
+			var infoItem = allItems.Find(x => ((IVisualPriority)x).Id == item.Id);
 			infoItem.SortIndex = item.SortIndex;
 			infoItem.RowIndex = item.RowIndex;
 			infoItem.Visible = item.Visible;
