@@ -89,7 +89,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // This is gated on the base level being on screen.
             if (baseY > rect.Y && baseY < rect.Y + rect.Height)
             {
-                DrawLineWithRay(gr, ww, left, extensionY, right, extensionY, DrawingRayType.NoRay, borderPen, borderPen, false, this.dataCacheTool.PenHalo);
+                DrawLineWithRay(gr, ww, left, baseY, right, baseY, DrawingRayType.NoRay, borderPen, borderPen, false, this.dataCacheTool.PenHalo);
             }
 
             if (extensionY > rect.Y && extensionY < rect.Y + rect.Height)
@@ -99,7 +99,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // The zone starts at the right anchor and is one anchor span wide. Its height is the
             // pixel distance between the base and extension levels.
-            Rectangle backgroundExtensionRectangle = new Rectangle(xRightExt, (int)extensionY, xRightExt - xLeftExt, (int)Math.Abs(extensionY - baseY));
+            Rectangle backgroundExtensionRectangle = new Rectangle(xRightExt, (int)Math.Min(extensionY, baseY), xRightExt - xLeftExt, (int)Math.Abs(extensionY - baseY));
 
             // An empty back color draws only the border.
             if (!backgroundBrush.Color.IsEmpty)
