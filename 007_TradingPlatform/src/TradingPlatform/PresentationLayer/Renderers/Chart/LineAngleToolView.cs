@@ -28,12 +28,15 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 double[] newPoints = { screenPoints[0][0], screenPoints[0][1] };
                 double angle = tool.Angle * System.Math.PI / 180;
+                // Angle keeps the sign it was set with; a negative one is read as its positive
+                // equivalent, so -90 points down as 270 does.
+                double degrees = (tool.Angle + 360) % 360;
                 // Right angles avoid Tan, which is undefined at 90 and 270. Horizontal angles step
                 // 1000 pixels sideways, 90 snaps to the top edge and 180 to the left edge.
                 if ((tool.Angle % 90) == 0)
                 {
 
-                    switch ((int)tool.Angle)
+                    switch ((int)degrees)
                     {
                         case 0:
                             newPoints[0] += 1000;
@@ -66,7 +69,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
                         // Between 90 and 270 degrees the line points left, so X decreases; screen
                         // Y grows downward, hence the sign flips on the Tan term.
-                        if (tool.Angle > 90 && tool.Angle < 270)
+                        if (degrees > 90 && degrees < 270)
                         {
                             sum[0] -= k;
                             sum[1] += k * Math.Tan(angle);
