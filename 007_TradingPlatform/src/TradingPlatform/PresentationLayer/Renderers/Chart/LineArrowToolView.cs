@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         private LineArrowDataCacheTool lineArrowDataCacheTool;
         /// <summary>
-        /// The custom arrow cap is captured once so it can be restored after being replaced by a
+        /// The custom arrow cap is captured so it can be restored after being replaced by a
         /// flat cap.
         /// </summary>
         private CustomLineCap cachedEndCap;
@@ -45,9 +45,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // cap; this changes the shared pen on the tool.
                 if (screenPoints[1][1] < 0)
                 {
+                    if (lineArrowDataCacheTool.Pen.EndCap == LineCap.Custom)
+                        cachedEndCap = lineArrowDataCacheTool.Pen.CustomEndCap;
                     lineArrowDataCacheTool.Pen.EndCap = LineCap.Flat;
                 }
-                else
+                else if (cachedEndCap != null)
                 {
                     lineArrowDataCacheTool.Pen.CustomEndCap = cachedEndCap;
                 }
