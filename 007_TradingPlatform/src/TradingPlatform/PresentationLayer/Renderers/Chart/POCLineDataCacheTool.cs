@@ -594,9 +594,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// Request loading task
         /// </summary>
         private IVolumeAnalysisCalculationTask _loadingTask;
-        int _POC2Width;
+        int _POC2Width = 1;
         public LineStyle poc2Style;
-        Color _POC2Color;
+        Color _POC2Color = Color.Yellow;
 
         /// <summary>
         /// Pen for the POC2 line
