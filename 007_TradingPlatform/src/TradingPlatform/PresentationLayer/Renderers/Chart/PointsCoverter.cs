@@ -52,7 +52,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             System.Drawing.Rectangle r = ww.ClientRectangle;
 
-            double fl = System.Math.Round((x - r.X) / ww.XScale - ww.i1, 7);
+            double fl = System.Math.Round((x - r.X) / ww.XScale + ww.i1, 7);
             int i = (int)fl;
             if (i < 0 || i >= series.Count)
                 return 0;
