@@ -44,7 +44,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // Nothing is drawn until the single anchor point has been placed.
             if (dataCacheTool.PointsInitialized != 1) return;
             if (!initialized) Initialize(ww, param);
-            UpdateScreenPoints(ww, param);
             // If the price was set from outside, for example in settings, the anchor is moved to
             // that price rather than the price being taken from the anchor.
             if (priceMarkerDataCacheTool.Price != formattedPrice)
@@ -53,6 +52,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 priceMarkerDataCacheTool.FormatedPrice = param.Symbol.FormatPrice(priceMarkerDataCacheTool.Price);
                 formattedPrice = priceMarkerDataCacheTool.Price;
             }
+            else UpdateScreenPoints(ww, param);
 
             DrawReferenceLine(gr);
             DrawPriceMarker(gr);
