@@ -219,9 +219,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // list or the enum changes what a stored value means.
                 settings.Add(new SettingItemSelectorLocalized(labelsViewTag, new SelectItem("Label", (int)LabelView), new List<SelectItem>()
                 {
-                    new SelectItem("Volume", 0),
-                    new SelectItem("Percent", 1),
-                    new SelectItem("All", 2)
+                    new SelectItem("Volume", (int)LabelViewValue.OnlyAbsolute),
+                    new SelectItem("Percent", (int)LabelViewValue.OnlyPercents),
+                    new SelectItem("All", (int)LabelViewValue.AbsoluteAndPercents)
                 }, 80)
                 {
                     Text = "Label View".Localize()
@@ -330,7 +330,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         Text = riskValueTag.Localize(),
                         Minimum = 0,
                         Increment = 1,
-                        Maximum = 100,
+                        Maximum = RiskUnit == RiskUnitValue.Percent ? 100 : 1000000,
                         Relation = new SettingItemRelation(new Dictionary<string, IEnumerable<object>>() { { riskUnitTag, new List<object>() } },
                             p =>
                             {
