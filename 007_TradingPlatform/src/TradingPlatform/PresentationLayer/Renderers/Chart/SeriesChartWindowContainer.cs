@@ -23,7 +23,7 @@ public class SeriesChartWindowContainer : ChartWindowDockableContainer
             int scrHeight = 10;
             scrollerRenderer.Rectangle.X = zWidth;
             scrollerRenderer.Rectangle.Y = rect.Height - 20;
-            scrollerRenderer.Rectangle.Width = rect.Width - 2;
+            scrollerRenderer.Rectangle.Width = rect.Width - zWidth - 2;
             scrollerRenderer.Rectangle.Height = 20;
 
             zoomRenderer.Rectangle.X = 0;
