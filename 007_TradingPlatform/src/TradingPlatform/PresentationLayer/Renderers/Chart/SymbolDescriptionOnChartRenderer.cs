@@ -55,6 +55,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (rect != this._boundsRect || this._titleFont == null || title != this._oldTitle || longestText != this._oldSubtitle)
             {
                 var size = MAX_FONT_SIZE_TITLE;
+                this._titleFont?.Dispose();
                 this._titleFont = new Font(FontProvider.GetDefaultFontFamily(), size);
                 if (!string.IsNullOrEmpty(title))
                 {
@@ -66,6 +67,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     {
                         //decrease font size
                         size -= size > 12 ? 2 : 1;
+                        this._titleFont.Dispose();
                         this._titleFont = new Font(FontProvider.GetDefaultFontFamily(), size);
                     }
                 }
@@ -73,6 +75,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 // The description and the aggregation share one font, fitted to whichever string
                 // is longer, so both lines always appear at the same size.
                 size = MAX_FONT_SIZE_SUB;
+                this._subFont?.Dispose();
                 this._subFont = new Font(FontProvider.GetDefaultFontFamily(), size);
                 if (!string.IsNullOrEmpty(longestText))
                 {
@@ -81,6 +84,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     {
                         //decrease font size
                         size -= size > 12 ? 2 : 1;
+                        this._subFont.Dispose();
                         this._subFont = new Font(FontProvider.GetDefaultFontFamily(), size);
                     }
                 }
