@@ -302,13 +302,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     Points[0][0] = (double)leftSetting.Value;
                 }
                 var rightSetting = settings.GetItemByName("Right") as SettingItemInteger;
-                if (rightSetting is not null && (int)rightSetting.Value > 0)
+                if (rightSetting is not null && (int)rightSetting.Value > 0 && ChartPeriod.Ticks > 0)
                 {
                     var duration = (int)rightSetting.Value;
                     // The right edge is Left plus Right bar counts of the chart period; e.g. a
                     // 1-minute period (600,000,000 ticks) and Right = 5 puts Points[1]
-                    // 3,000,000,000 ticks after Points[0]. Needs ChartPeriod set before the first
-                    // settings sync.
+                    // 3,000,000,000 ticks after Points[0]. Skipped while ChartPeriod has no
+                    // length (not yet set, or a tick period).
                     Points[1][0] = Points[0][0] + ChartPeriod.Duration.Ticks * duration;
                 }
 
@@ -456,11 +456,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                         new SettingItemDouble("Target 2 price", tpPrice, 0),
                         new SettingItemDouble("Target %", Math.Round(100 * Math.Abs(tpPrice - enterPrice) / enterPrice, 2), 0),
                     ]);
-                    if (rightTime > 0)
+                    if (rightTime > 0 && ChartPeriod.Ticks > 0)
                     {
                         // Inverse of the Right mapping used when reading settings: the span in
                         // ticks divided by one period's ticks, truncated to whole bars. A 1-minute
-                        // period with a 3,000,000,000-tick span gives 5.
+                        // period with a 3,000,000,000-tick span gives 5. A period with no length
+                        // sends no Right.
                         var duration = (int)((rightTime - leftTime) / ChartPeriod.Duration.Ticks);
                         settings.Add(new SettingItemInteger("Right", duration, 0));
                     }
