@@ -126,7 +126,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
             if (_settings.ShowProfileRowCount && font != null)
             {
-                var maxValue = Profiles.Max(v => v.Value.Count);
+                var maxValue = Profiles.Count != 0 ? Profiles.Max(v => v.Value.Count) : 0;
                 TechnicalZoneCountRowsWidth = (int)gr.MeasureString(maxValue.ToString(), font).Width + 1;
             }
             else
@@ -233,7 +233,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
             int lastIndex = data.Count - 1;
             if (!newBar)
             {
-                LetterIndex = TPOChartLetter.MoveBarCount(false, LetterIndex);
+                if (MigratingPOCs.Remove(lastIndex))
+                    LetterIndex = TPOChartLetter.MoveBarCount(false, LetterIndex);
                 foreach (KeyValuePair<double, List<TPOChartLetter>> profile in Profiles)
                 {
                     TPOChartLetter lastLetter = profile.Value.LastOrDefault();
@@ -513,7 +514,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
                 var high = data[i, SeekOriginHistory.Begin][PriceType.High];
                 var low = data[i, SeekOriginHistory.Begin][PriceType.Low];
-                if (i != LeftIndex)
+                if (i != leftBarProfileIndex)
                 {
                     if (high > prevHigh)
                         rf += 1;
