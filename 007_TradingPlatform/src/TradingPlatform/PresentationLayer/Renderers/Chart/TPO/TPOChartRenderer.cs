@@ -267,7 +267,7 @@ public class TPOChartRenderer : ChartBaseRenderer
                     foreach (var kvp in dic)
                     {
                         bool b = false;
-                        if (kvp.Value.LevelType == ProfileLevelType.vl && this.TPOChartSettings.ValueAreaLinesMode == TPODrawLinesMode.EndOfCurrentProfile)
+                        if (kvp.Value.LevelType == ProfileLevelType.vh && this.TPOChartSettings.ValueAreaLinesMode == TPODrawLinesMode.EndOfCurrentProfile)
                             b = true;
                         else if (kvp.Value.LevelType == ProfileLevelType.poc && this.TPOChartSettings.POCDrawLinesMode == TPODrawLinesMode.EndOfCurrentProfile)
                             b = true;
@@ -664,10 +664,10 @@ public class TPOChartRenderer : ChartBaseRenderer
                     }
 
 
-                    // This volume info is read without a null check.
+                    // Profiles without volume info add no volume-analysis lines.
                     TPOChartItemVolumeInfo vi = profile.GetTPOChartItemVolumeInfo(p.EvnorixChart.MainCashItemSeries.CashItem.historicalData, _chart.Model.SessionsContainer, this.TPOChartSettings.VolumeProfileContentSettings.Field, this.TPOChartSettings.VolumeProfileContentSettings.ValueAreaPerc);
 
-                    if (this.TPOChartSettings.VolumeProfileContentSettings.Enabled && this.TPOChartSettings.VolumeAnalysisPOCDrawLinesMode != TPODrawLinesMode.Disabled)
+                    if (vi != null && this.TPOChartSettings.VolumeProfileContentSettings.Enabled && this.TPOChartSettings.VolumeAnalysisPOCDrawLinesMode != TPODrawLinesMode.Disabled)
                     {
                         if (vi.POCLevel >= window.FminFloatY && vi.POCLevel <= window.FmaxFloatY)
                         {
@@ -677,7 +677,7 @@ public class TPOChartRenderer : ChartBaseRenderer
                                 new LevelData(vi.POCLevel, prevLeftLevelsBorder - (profile.BaseWidth * xScale) + 5, (int)Math.Round(window.PointsConverter.GetScreenY(vi.POCLevel)), profilePocPen, ProfileLevelType.vap, this.TPOChartSettings.VolumeAnalysisPOCDrawLinesMode == TPODrawLinesMode.Ray);
                         }
                     }
-                    if (this.TPOChartSettings.VolumeProfileContentSettings.Enabled && this.TPOChartSettings.VolumeAnalysisValueAreaDrawLinesMode != TPODrawLinesMode.Disabled)
+                    if (vi != null && this.TPOChartSettings.VolumeProfileContentSettings.Enabled && this.TPOChartSettings.VolumeAnalysisValueAreaDrawLinesMode != TPODrawLinesMode.Disabled)
                     {
                         if (vi.VAHLevel >= window.FminFloatY && vi.VAHLevel <= window.FmaxFloatY)
                         {
