@@ -538,7 +538,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
                     {
                         Text = Strings.TPOCustomColor,
                         SeparatorGroup = separatorVaGroup, SortIndex = 68,
-                        Relation = new SettingItemRelationVisibility(nameof(OutOfValueAreaColoringMode), drawLinesModeItems[2])
+                        Relation = new SettingItemRelationVisibility(nameof(OutOfValueAreaColoringMode), outOfValueAreaColoringModeItems[2])
                     },
 
                     new SettingItemSelectorLocalized(nameof(ValueAreaLinesMode), drawLinesModeItems.GetItemByValue((int)ValueAreaLinesMode), drawLinesModeItems)
@@ -979,11 +979,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
 
                 if (value.GetItemByName(nameof(ExtendCloseMarkersColor)) is SettingItemLineOptions extendCloseMarkerColor) { ExtendCloseMarkersColor.Color = ((LineOptions)extendCloseMarkerColor.Value).Color; ExtendCloseMarkersLineStyle = ((LineOptions)extendCloseMarkerColor.Value).LineStyle; ExtendCloseMarkersLineWidth = ((LineOptions)extendCloseMarkerColor.Value).Width; }
 
-                if (value.GetItemByName(nameof(EachBarMarkerOpenColor)) is SettingItemPairColor eachBarMarkerOpenColor) { EachBarMarkerOpenColor.Color = ((PairColor)eachBarMarkerOpenColor).Color1; EachBarMarkerOpenBorderColor.Color = ((PairColor)eachBarMarkerOpenColor).Color2; }
+                if (value.GetItemByName(nameof(EachBarMarkerOpenColor)) is SettingItemPairColor eachBarMarkerOpenColor) { EachBarMarkerOpenColor.Color = ((PairColor)eachBarMarkerOpenColor.Value).Color1; EachBarMarkerOpenBorderColor.Color = ((PairColor)eachBarMarkerOpenColor.Value).Color2; }
 
-                if (value.GetItemByName(nameof(EachBarMarkerCloseColor)) is SettingItemPairColor eachBarMarkerCloseColor) { EachBarMarkerCloseColor.Color = ((PairColor)eachBarMarkerCloseColor).Color1; EachBarMarkerCloseBorderColor.Color = ((PairColor)eachBarMarkerCloseColor).Color2; }
+                if (value.GetItemByName(nameof(EachBarMarkerCloseColor)) is SettingItemPairColor eachBarMarkerCloseColor) { EachBarMarkerCloseColor.Color = ((PairColor)eachBarMarkerCloseColor.Value).Color1; EachBarMarkerCloseBorderColor.Color = ((PairColor)eachBarMarkerCloseColor.Value).Color2; }
 
-                if (value.GetItemByName(nameof(EachBarMarkerHalfBackColor)) is SettingItemPairColor eachBarMarkerHalfColor) { EachBarMarkerHalfBackColor.Color = ((PairColor)eachBarMarkerHalfColor).Color1; EachBarMarkerHalfBackBorderColor.Color = ((PairColor)eachBarMarkerHalfColor).Color2; }
+                if (value.GetItemByName(nameof(EachBarMarkerHalfBackColor)) is SettingItemPairColor eachBarMarkerHalfColor) { EachBarMarkerHalfBackColor.Color = ((PairColor)eachBarMarkerHalfColor.Value).Color1; EachBarMarkerHalfBackBorderColor.Color = ((PairColor)eachBarMarkerHalfColor.Value).Color2; }
 
                 if (value.GetItemByName(nameof(EachBarMarkersType)) is SettingItemSelectorLocalized eachBarType) EachBarMarkersType = (TPOChartMarkerType)(int)((SelectItem)eachBarType.Value).Value;
 
