@@ -183,8 +183,8 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
   {
     if (pointNo < 0 || pointNo >= this.dataCacheTool.Points.Length)
       return;
-    // This test omits the null check on settings that UpdateScreenPointsALL makes.
-    ChartCashItemSeriesDataType itemSeriesDataType = ww.IsMainWindow && cashItemSeries != null ? cashItemSeries.settings.DataType : ChartCashItemSeriesDataType.Absolute;
+    // Outside the main window, or without the series or its settings, the point is read as absolute.
+    ChartCashItemSeriesDataType itemSeriesDataType = ww.IsMainWindow && cashItemSeries != null && cashItemSeries.settings != null ? cashItemSeries.settings.DataType : ChartCashItemSeriesDataType.Absolute;
     double[] point = this.dataCacheTool.Points[pointNo];
     // In OnlyY mode the time coordinate is kept, so the point can move only along the price axis.
     if (this.movingType != MovingType.OnlyY)
