@@ -41,6 +41,7 @@ public abstract partial class SettingItem : IBindableEntity, IXElementSerializat
         SettingItemGroup => SettingItemType.Group,
         SettingItemColor => SettingItemType.Color,
         SettingItemPairColor => SettingItemType.PairColor,
+        SettingItemPassword => SettingItemType.SecretText,
         _ => SettingItemType.Custom,
     };
 

@@ -17,7 +17,7 @@ public class SettingItemFile : SettingItem
         this.Filter = filter;
     }
 
-    public override SettingItemType Type => SettingItemType.File;
+    public override SettingItemType Type => SettingItemType.FileLookup;
 
     protected override bool IsValueTypeValid(object value) => value is null or string;
 }

@@ -118,12 +118,10 @@ public class ViewControllerTests
         File.WriteAllText(beside, "");
         try
         {
-            // the core gives a file setting no editor kind of its own, so its editor is made as the factory makes it
             var setting = new SettingItemFile("Data", null) { DefaultFolder = folder + Path.DirectorySeparatorChar };
-            var type = typeof(SettingItemViewController).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemFileViewController");
-            var editor = (SettingItemViewController)Activator.CreateInstance(type, new FakeHtml(), setting, null);
+            var editor = SettingItemViewController.CreateController(new FakeHtml(), setting);
             editor.Initialize();
-            var pick = type.GetMethod("SetFile", BindingFlags.Instance | BindingFlags.NonPublic)!;
+            var pick = editor.GetType().GetMethod("SetFile", BindingFlags.Instance | BindingFlags.NonPublic)!;
 
             pick.Invoke(editor, new object[] { inside });
             Assert.Equal("a.csv", setting.Value);
@@ -142,10 +140,8 @@ public class ViewControllerTests
     [Fact]
     public void PasswordTypedIntoAnEmptySettingIsKeptAsTheBoxSays()
     {
-        // the core gives a password setting no editor kind of its own, so its editor is made as the factory makes it
         var setting = new SettingItemPassword("Secret", null);
-        var type = typeof(SettingItemViewController).Assembly.GetType("TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemPasswordViewController");
-        var editor = (SettingItemViewController)Activator.CreateInstance(type, new FakeHtml(), setting, null);
+        var editor = SettingItemViewController.CreateController(new FakeHtml(), setting);
         editor.Initialize();
         editor.BindingContext = setting;
         editor.Populate();
