@@ -213,11 +213,9 @@ public enum DrawingType
     WhaleSplash,
     WingdingDown,
     WingdingUp,
-    // the chart tools' names (007 Renderers/Chart: ABC pattern, zig-zag, pitchfork)
+    // the chart tools' names (007 Renderers/Chart: ABC pattern, zig-zag)
     ABS_ZIG_ZAG,
     ABS_ABC_PATERN,
-    ANGULAR_LINE,
-    RAIL_FAST_LINE,
 
     NONE = None,
 }
