@@ -67,8 +67,8 @@ public class CheckerTests
         Assert.Equal(2, CountingTestIndicator.Inits - inits);
         Assert.Equal(120, CountingTestIndicator.Updates - updates);
         Assert.Equal(2, CountingTestIndicator.Clears - clears);
-        var error = Assert.Single(errors);
-        Assert.Equal(ThrowingTestIndicator.MESSAGE, error.Exception.Message);
+        // the log is the program's: the emulator connection of the other check may still log its cancelled work here
+        Assert.Single(errors, e => e.Exception.Message == ThrowingTestIndicator.MESSAGE);
     }
 
     [Fact]

@@ -2,7 +2,7 @@ namespace TradingPlatform.PresentationLayer.Renderers;
 
 /// <summary>
 /// Slot 0 is for main-thread items and slot 1 for low-priority ones; extra threads are added up to
-/// the processor count.
+/// the processor count, and at least one.
 /// </summary>
 internal sealed class TradingThreadWorker
 {
@@ -27,7 +27,7 @@ internal sealed class TradingThreadWorker
             {
                 thread = _threads[1];
             }
-            else if (_threads.Count < Environment.ProcessorCount)
+            else if (_threads.Count < Math.Max(Environment.ProcessorCount, 3))
             {
                 thread = new GraphicsThreadWorker();
                 thread.Start();
