@@ -16,7 +16,34 @@ public sealed partial class VolumeAnalysisCalculationProgress : IVolumeAnalysisC
     /// <summary>The settings the calculation runs with.</summary>
     public VolumeAnalysisCalculationParameters CalculationParameters { get; internal set; }
 
-    public event EventHandler<VolumeAnalysisTaskEventArgs> StateChanged;
+    private readonly object stateLocker = new();
+    private EventHandler<VolumeAnalysisTaskEventArgs> stateChanged;
+    private bool ended;
+
+    /// <summary>
+    /// Raised as the state changes. The program's panels add their handlers once the calculation has been started, so
+    /// a handler added after it ended is told its end at once.
+    /// </summary>
+    public event EventHandler<VolumeAnalysisTaskEventArgs> StateChanged
+    {
+        add
+        {
+            bool late;
+            lock (this.stateLocker)
+            {
+                late = this.ended;
+                if (!late)
+                    this.stateChanged += value;
+            }
+            if (late)
+                value?.Invoke(this, new VolumeAnalysisTaskEventArgs(this.state));
+        }
+        remove
+        {
+            lock (this.stateLocker)
+                this.stateChanged -= value;
+        }
+    }
 
     public event EventHandler<VolumeAnalysisTaskEventArgs> ProgressChanged;
 
@@ -28,8 +55,14 @@ public sealed partial class VolumeAnalysisCalculationProgress : IVolumeAnalysisC
 
     private void SetState(VolumeAnalysisCalculationState value)
     {
-        this.state = value;
-        this.StateChanged?.Invoke(this, new VolumeAnalysisTaskEventArgs(value));
+        EventHandler<VolumeAnalysisTaskEventArgs> handlers;
+        lock (this.stateLocker)
+        {
+            this.state = value;
+            this.ended = value != VolumeAnalysisCalculationState.Processing;
+            handlers = this.stateChanged;
+        }
+        handlers?.Invoke(this, new VolumeAnalysisTaskEventArgs(value));
     }
 
     /// <summary>Waiting from the moment it is started (so no caller sees it finished before it ran).</summary>

@@ -52,6 +52,24 @@ public class VolumeAnalysisTests
         return task.Result;
     }
 
+    // The panels add their state handler once the calculation has started (the DOM's volume column among them): one
+    // that ended first must still reach it, else the column stays empty.
+    [Fact]
+    public void A_state_handler_added_after_the_calculation_ended_is_told_its_end()
+    {
+        var task = Core.Instance.VolumeAnalysis.CalculateProfile(new VolumeAnalysisCalculationRequest
+        {
+            Symbol = AddSymbol(),
+            From = VolumeAnalysisTestVendor.Start,
+            To = VolumeAnalysisTestVendor.Start.AddMinutes(1),
+        });
+        task.Progress.Wait(CancellationToken.None);
+        var told = new List<VolumeAnalysisCalculationState>();
+        task.Progress.StateChanged += (_, e) => told.Add(e.CalculationState);
+
+        Assert.Equal([VolumeAnalysisCalculationState.Finished], told);
+    }
+
     [Fact]
     public void Range_profile_filters_small_trades_and_merges_levels_by_the_custom_step()
     {
