@@ -39,12 +39,12 @@ public sealed class AlpacaVendorTests
         aapl.NewLast += onLast;
         try
         {
-            AlpacaFixture.WaitFor(() => fixture.Server.IsSubscribed("quotes", "AAPL") && fixture.Server.IsSubscribed("trades", "AAPL") && quotes.Count > 0, "the subscriptions and the latest quote");
+            AlpacaFixture.WaitFor(() => { lock (quotes) return fixture.Server.IsSubscribed("quotes", "AAPL") && fixture.Server.IsSubscribed("trades", "AAPL") && quotes.Count > 0; }, "the subscriptions and the latest quote");
             Assert.Equal((170.00, 200d, 170.30, 300d), (quotes[0].Bid, quotes[0].BidSize, quotes[0].Ask, quotes[0].AskSize));
 
             fixture.Server.PushQuote("AAPL", DateTime.UtcNow, 170.05m, 100, 170.25m, 150);
             fixture.Server.PushTrade("AAPL", DateTime.UtcNow, 170.15m, 25);
-            AlpacaFixture.WaitFor(() => aapl.Bid == 170.05 && lasts.Any(l => l.Price == 170.15), "the streamed quote and trade");
+            AlpacaFixture.WaitFor(() => { lock (lasts) return aapl.Bid == 170.05 && lasts.Any(l => l.Price == 170.15); }, "the streamed quote and trade");
             Assert.Equal(25d, lasts.Last().Size);
         }
         finally

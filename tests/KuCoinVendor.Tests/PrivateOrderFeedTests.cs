@@ -40,7 +40,7 @@ public sealed class PrivateOrderFeedTests
             var (eth, usdt) = (Total("ETH"), Total("USDT"));
             var order = Place(2);
             fixture.Server.Fill(order.Id, 2100.5, 0.5);
-            fixture.WaitFor(() => order.FilledQuantity == 0.5 && trades.Any(t => t.OrderId == order.Id), "the partial fill");
+            fixture.WaitFor(() => { lock (trades) return order.FilledQuantity == 0.5 && trades.Any(t => t.OrderId == order.Id); }, "the partial fill");
             // Fault: the exchange's fill of a resting limit order was not booked into the trade accounts.
             fixture.WaitFor(() => Total("ETH") == eth - 0.5 && Total("USDT") == usdt + 1050.25, "the fill in the balances");
             var trade = trades.Single(t => t.OrderId == order.Id);

@@ -90,24 +90,24 @@ public sealed class LorneRixClientTests
             // The broker sends the book once, on the first subscription: the quote comes from the next book (subscribed
             // together, the book could come before the quote type was added, and no quote followed).
             client.Subscribe(symbol, SubscribeQuoteType.Level2);
-            BrokerFixture.WaitFor(() => snapshots.Count > 0, "the book snapshot");
+            BrokerFixture.WaitFor(() => { lock (snapshots) return snapshots.Count > 0; }, "the book snapshot");
             Assert.Equal(2, snapshots[0].Bids.Count);
             client.Subscribe(symbol, SubscribeQuoteType.Quote);
             client.Subscribe(symbol, SubscribeQuoteType.Last);
 
             Assert.True(fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5000.25m, 1) }, new[] { (5000.50m, 6) }) > 0);
-            BrokerFixture.WaitFor(() => updates.Count > 0 && quotes.Count > 0, "a book update");
+            BrokerFixture.WaitFor(() => { lock (updates) lock (quotes) return updates.Count > 0 && quotes.Count > 0; }, "a book update");
             Assert.Equal(5000.25m, ValvatixConverters.ToDecimal(updates[0].Bids[0].Price));
             var first = quotes.First();
             Assert.Equal((5000.25, 1d, 5000.50, 6d), (first.Bid, first.BidSize, first.Ask, first.AskSize));
 
             fixture.Server.PublishTrade(BrokerFixture.Es, 5000.50m, 4, BidOffer.Offer);
-            BrokerFixture.WaitFor(() => trades.Count > 0, "a trade");
+            BrokerFixture.WaitFor(() => { lock (trades) return trades.Count > 0; }, "a trade");
             Assert.Equal(4, trades[0].LastTradeVolume);
             Assert.Equal(AggressorFlag.Buy, ValvatixTypeConverters.ToAggressorFlag(trades[0].AtBidOrOffer));
 
             fixture.Server.PublishHighLow(BrokerFixture.Es, 4990m, 5010.25m, 4980.5m);
-            BrokerFixture.WaitFor(() => highLows.Count > 0, "the session high/low");
+            BrokerFixture.WaitFor(() => { lock (highLows) return highLows.Count > 0; }, "the session high/low");
             Assert.Equal((4990d, 5010.25d, 4980.5d), (highLows[0].Open.Value, highLows[0].High.Value, highLows[0].Low.Value));
 
             // After unsubscribing the broker sends the market no more.
@@ -164,7 +164,7 @@ public sealed class LorneRixClientTests
             var stopLoss = new OrderSubmit.Types.Order { BuySell = BuySell.Sell, PriceType = T4Proto.V1.Common.PriceType.StopMarket, StopPrice = ValvatixConverters.ToProtoPrice(-1.25m), ActivationType = ActivationType.Hold };
             Assert.True(client.PlaceOrder(symbol, "ACC1", out var error, order, takeProfit, stopLoss), error);
 
-            BrokerFixture.WaitFor(() => responses.Count > 0, "the order update");
+            BrokerFixture.WaitFor(() => { lock (responses) return responses.Count > 0; }, "the order update");
             var working = responses[0];
             Assert.Equal(tag, working.Tag);
             Assert.Equal(OrderStatus.Opened, working.OrderStatus);
@@ -177,11 +177,11 @@ public sealed class LorneRixClientTests
 
             var revise = new OrderRevise.Types.Revise { UniqueId = working.OrderId, Volume = 1, LimitPrice = ValvatixConverters.ToProtoPrice(4996m) };
             Assert.True(client.PlaceOrder(symbol, "ACC1", revise, out error), error);
-            BrokerFixture.WaitFor(() => responses.Count > 1, "the revision");
+            BrokerFixture.WaitFor(() => { lock (responses) return responses.Count > 1; }, "the revision");
             Assert.Equal((4996d, 1d, OrderStatus.Opened), (responses[1].LimitPrice.Value, responses[1].TotalQuantity, responses[1].OrderStatus));
 
             Assert.True(client.CancelOrder(symbol, "ACC1", new OrderPull.Types.Pull { UniqueId = working.OrderId }, out error), error);
-            BrokerFixture.WaitFor(() => responses.Count > 2, "the pull");
+            BrokerFixture.WaitFor(() => { lock (responses) return responses.Count > 2; }, "the pull");
             Assert.Equal(OrderStatus.Cancelled, responses[2].OrderStatus);
         }
         finally { client.Close(); }
@@ -209,7 +209,7 @@ public sealed class LorneRixClientTests
             var order = new OrderSubmit.Types.Order { BuySell = BuySell.Sell, PriceType = T4Proto.V1.Common.PriceType.Market, Volume = 3, Tag = "m1" };
             Assert.True(client.PlaceOrder(symbol, "ACC1", out var error, order), error);
 
-            BrokerFixture.WaitFor(() => positions.Count > 0, "the position");
+            BrokerFixture.WaitFor(() => { lock (positions) return positions.Count > 0; }, "the position");
             Assert.Equal(OrderStatus.Filled, orders.Distinct().Single().OrderStatus);
             var fill = fills.Single();
             Assert.Equal((symbol.Id, 3d, Side.Sell), (fill.SymbolId, fill.Quantity, fill.Side));
@@ -219,7 +219,7 @@ public sealed class LorneRixClientTests
 
             // Closing: the Flatten order leaves no quantity.
             Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);
-            BrokerFixture.WaitFor(() => positions.Count > 1, "the flat position");
+            BrokerFixture.WaitFor(() => { lock (positions) return positions.Count > 1; }, "the flat position");
             Assert.Equal(0, positions[1].Quantity);
         }
         finally { client.Close(); }
@@ -243,13 +243,13 @@ public sealed class LorneRixClientTests
             // 3 bought against 2 at the best offer and 1 at the next: the order is working with 2 filled, then filled.
             var order = new OrderSubmit.Types.Order { BuySell = BuySell.Buy, PriceType = T4Proto.V1.Common.PriceType.Market, Volume = 3, Tag = "m2" };
             Assert.True(client.PlaceOrder(symbol, "ACC1", out var error, order), error);
-            BrokerFixture.WaitFor(() => positions.Count > 0, "the position");
+            BrokerFixture.WaitFor(() => { lock (positions) return positions.Count > 0; }, "the position");
             Assert.Equal(new (OrderStatus, double, double?)[] { (OrderStatus.Opened, 0, null), (OrderStatus.Opened, 2, 5000.25), (OrderStatus.Filled, 3, 5000.5) }, states);
             Assert.Equal(new (double, double?)[] { (2, 5000.25), (1, 5000.5) }, fills);
             Assert.Equal(3, positions.Single());
 
             Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);
-            BrokerFixture.WaitFor(() => positions.Count > 1, "the flat position");
+            BrokerFixture.WaitFor(() => { lock (positions) return positions.Count > 1; }, "the flat position");
         }
         finally { client.Close(); }
     }
@@ -269,14 +269,14 @@ public sealed class LorneRixClientTests
             // of 12.50; at a bid of 5001.00 it is 2.00 more.
             var order = new OrderSubmit.Types.Order { BuySell = BuySell.Buy, PriceType = T4Proto.V1.Common.PriceType.Market, Volume = 3, Tag = "m3" };
             Assert.True(client.PlaceOrder(symbol, "ACC1", out var error, order), error);
-            BrokerFixture.WaitFor(() => positions.Count > 0, "the position");
+            BrokerFixture.WaitFor(() => { lock (positions) return positions.Count > 0; }, "the position");
             var position = positions[0];
             BrokerFixture.WaitFor(() => position.UPL == -50, "the position's P/L");
             fixture.Server.PublishDepth(BrokerFixture.Es, new[] { (5001.00m, 3) }, new[] { (5001.25m, 2) });
             BrokerFixture.WaitFor(() => position.UPL == 100, "the P/L at the new book");
 
             Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);
-            BrokerFixture.WaitFor(() => positions.Count > 1, "the flat position");
+            BrokerFixture.WaitFor(() => { lock (positions) return positions.Count > 1; }, "the flat position");
         }
         finally { client.Close(); }
     }
