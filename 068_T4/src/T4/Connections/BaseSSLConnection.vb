@@ -329,10 +329,11 @@ Public MustInherit Class BaseSSLConnection
             ' Allow descendents to start doing stuff   
             StartSocketImp()
 
+            ' Connected first, so data already waiting is handled while IsConnected is True
+            RaiseConnected()
             ' kick of the asynchronous 'read'
             Dim loReadState As ReadState = New ReadState(moWriteState.SSLStream, miReadBufferSize)
             loReadState.SSLStream.BeginRead(loReadState.Buffer, 0, loReadState.Buffer.Length, New AsyncCallback(AddressOf Me.Socket_Read), loReadState)
-            RaiseConnected()
             mbSocketStarted = True
         Catch ex As Exception
             Trace.WriteLine("BaseSSLConnection::CompleteStartSocket " & GetDescription() & " Error: " & ex.ToString, "Error")

@@ -493,10 +493,12 @@ Namespace T4.Connections
 
               StartSocketImp()
 
+              ' Connected is raised before the first receive is posted: data already waiting (a
+              ' client's login sent as soon as it connected) is then handled while IsConnected is
+              ' True, so its answer is sent, not dropped.
+              Me.RaiseConnected()
               Dim loState As New ReadState(moSocket, miReadBufferSize)
               moSocket.BeginReceive(loState.Buffer, 0, loState.Buffer.Length, System.Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf Socket_Read), loState)
-              ' Connected is raised only after the first receive is posted.
-              Me.RaiseConnected()
 
               ' Set last. If anything above throws, a later call tries the start again, and the
               ' exception reaches the caller.
