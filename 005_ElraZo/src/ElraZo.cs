@@ -706,8 +706,10 @@ public sealed partial class ElraZo : Vendor
                 return rez;
             }
             // Each account number is recorded as it is seen. Repeated polling adds it again, so
-            // how duplicates behave depends on the collection type of 냛냶.
-            냛냶.Add(account.AccountNumber);
+            // how duplicates behave depends on the collection type of 냛냶. The poll and the core's
+            // connect read the accounts at once, so the set is written under its lock.
+            lock (냛냶)
+                냛냶.Add(account.AccountNumber);
 
             var response =
                 RestClient.GetBalances(
