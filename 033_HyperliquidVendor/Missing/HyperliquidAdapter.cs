@@ -87,10 +87,12 @@ internal class HyperliquidAdapter
 
     private void SendPing()
     {
-        if (!IsConnected)
+        // Disconnect can clear the socket while a tick runs, so the tick keeps the one it checked.
+        var current = socket;
+        if (current?.State != WebSocketState.Open)
             return;
         pingStopwatch.Restart();
-        socket.Send("{\"method\":\"ping\"}");
+        current.Send("{\"method\":\"ping\"}");
     }
 
     #endregion
@@ -363,7 +365,7 @@ internal class HyperliquidAdapter
             case TradesChannel:
                 foreach (var trade in message["data"]?.ToObject<HyperliquidLastTrade[]>() ?? Array.Empty<HyperliquidLastTrade>())
                 {
-                    if (subscriptions.TryGetValue(trade.SymbolName, out var s) && s.SubscriptionTypes.Contains(HyperliquidSubscriptionType.Trades))
+                    if (subscriptions.TryGetValue(trade.SymbolName, out var s) && Has(s, HyperliquidSubscriptionType.Trades))
                         foreach (var p in Processors<HyperliquidLastHandler>())
                             p.Handler(s.Symbol.AssetId, trade);
                 }
@@ -372,10 +374,10 @@ internal class HyperliquidAdapter
                 var book = message["data"]?.ToObject<HyperliquidOrderBook>();
                 if (book?.Levels == null || !subscriptions.TryGetValue(book.SymbolName, out var sub))
                     break;
-                if (sub.SubscriptionTypes.Contains(HyperliquidSubscriptionType.Quote) && sub.UpdateBestPrices(book))
+                if (Has(sub, HyperliquidSubscriptionType.Quote) && sub.UpdateBestPrices(book))
                     foreach (var p in Processors<HyperliquidQuoteHandler>())
                         p.Handler(sub.Symbol.AssetId, sub.BestAsk, sub.BestBid, book.Time);
-                if (sub.SubscriptionTypes.Contains(HyperliquidSubscriptionType.Level2))
+                if (Has(sub, HyperliquidSubscriptionType.Level2))
                     foreach (var p in Processors<HyperliquidDomHandler>())
                         p.Handler(sub.Symbol.AssetId, book);
                 break;
@@ -383,6 +385,13 @@ internal class HyperliquidAdapter
                 OnChannelMessage((string)message["channel"], message["data"]);
                 break;
         }
+    }
+
+    /// <summary>Whether a symbol's kinds (which Subscribe and Unsubscribe change under its lock) hold a kind.</summary>
+    private static bool Has(HyperliquidSymbolSubscription subscription, HyperliquidSubscriptionType type)
+    {
+        lock (subscription)
+            return subscription.SubscriptionTypes.Contains(type);
     }
 
     /// <summary>

@@ -400,7 +400,14 @@ public class HyperliquidTestServer : LocalServer
     }
 
     public bool IsSubscribed(string type, string coin)
-        => Sessions.Any(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && ((HashSet<string>)v).Contains(type + ":" + coin));
+        => Sessions.Any(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && Holds(v, type + ":" + coin));
+
+    /// <summary>A session's subscriptions are read under the lock that its messages add them under.</summary>
+    private static bool Holds(object subscriptions, string key)
+    {
+        lock (subscriptions)
+            return ((HashSet<string>)subscriptions).Contains(key);
+    }
 
     /// <summary>To the sessions subscribed to the stream of a coin, or of a user (wallet).</summary>
     private void Publish(string type, string coin, JsonNode data)
@@ -408,7 +415,7 @@ public class HyperliquidTestServer : LocalServer
         var text = new JsonObject { ["channel"] = type, ["data"] = data }.ToJsonString();
         if (coin.StartsWith("0x"))
             coin = coin.ToLowerInvariant();
-        foreach (var session in Sessions.Where(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && ((HashSet<string>)v).Contains(type + ":" + coin)))
+        foreach (var session in Sessions.Where(s => s.State.TryGetValue(SUBSCRIPTIONS, out var v) && Holds(v, type + ":" + coin)))
             session.Send(text);
     }
 
