@@ -164,6 +164,9 @@ public sealed class BybitVendorTests
         Assert.Equal(TradingOperationResultStatus.Success, cancelled.Status);
         Assert.DoesNotContain(placed.OrderId, fixture.Server.OpenOrderIds);
         Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 60000));
+        // The order's 0.5 BTC is free again once the wallet's update arrives (the balance tests sell from all 2 BTC).
+        var btc = ((CryptoAccount)account).Balances.Single(b => b.AssetId.StartsWith("BTC "));
+        Assert.True(SpinWait.SpinUntil(() => btc.AvailableBalance == 2, 60000));
     }
 
     [Fact]
