@@ -96,10 +96,14 @@ public class BitmexServer : LocalServer
                             Subscriptions(session).Remove(topic);
                     }
 
-                    session.Send(new JsonObject { ["success"] = true, [op] = topic, ["request"] = request.DeepClone() }.ToJsonString());
+                    // the reply goes under the quotes' lock too, so a quote published once the client has it is
+                    // not also taken for the partial
                     lock (quotes)
+                    {
+                        session.Send(new JsonObject { ["success"] = true, [op] = topic, ["request"] = request.DeepClone() }.ToJsonString());
                         if (op == "subscribe" && topic.StartsWith("quote:") && quotes.TryGetValue(topic[6..], out var quote))
                             session.Send(new JsonObject { ["table"] = "quote", ["action"] = "partial", ["data"] = new JsonArray(quote.DeepClone()) }.ToJsonString());
+                    }
                 }
                 break;
         }
