@@ -30,17 +30,22 @@ public class EmulatorBracketsTests
                 StopLoss = SlTpHolder.CreateSL(4, PriceMeasurement.Offset),
                 TakeProfit = SlTpHolder.CreateTP(8, PriceMeasurement.Offset)
             };
+            // The bracket works only until a book reaches one of its prices (a book moves up to 20 ticks), often the next
+            // book 50 ms on, so its orders are read as the core adds them, not from the working orders.
+            var bracket = new List<Order>();
+            Action<Order> onOrderAdded = o => { if (o.ConnectionId == connection.Id && o.OrderType.Behavior != OrderTypeBehavior.Market) lock (bracket) bracket.Add(o); };
+            Core.Instance.OrderAdded += onOrderAdded;
             var strategy = TradingMarket.CreateStrategy("Advanced SL/TP");
             var run = TradingMarket.Run(strategy, request);
 
-            TradingMarket.WaitFor(() => connection.BusinessObjects.Positions.Length == 1 && connection.BusinessObjects.Trades.Length == 1
-                && connection.BusinessObjects.Orders.Length == 2 && connection.BusinessObjects.Orders.All(o => o.Side == Side.Sell), "the fill and its bracket");
-            var openPrice = connection.BusinessObjects.Positions.Single().OpenPrice;
-            Assert.Equal(new[] { (Side.Sell, openPrice - 4 * 0.25), (Side.Sell, openPrice + 8 * 0.25) },
-                connection.BusinessObjects.Orders.Select(o => (o.Side, o.OrderType.Behavior == OrderTypeBehavior.Stop ? o.TriggerPrice : o.Price)).OrderBy(o => o.Item2));
+            TradingMarket.WaitFor(() => { lock (bracket) return bracket.Count == 2 && connection.BusinessObjects.Trades.Any(t => t.Side == Side.Buy); }, "the fill and its bracket");
+            var fillPrice = connection.BusinessObjects.Trades.Single(t => t.Side == Side.Buy).Price;
+            Assert.Equal(new[] { (Side.Sell, fillPrice - 4 * 0.25), (Side.Sell, fillPrice + 8 * 0.25) },
+                bracket.Select(o => (o.Side, o.OrderType.Behavior == OrderTypeBehavior.Stop ? o.TriggerPrice : o.Price)).OrderBy(o => o.Item2));
 
             strategy.Cancel();
             Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
+            Core.Instance.OrderAdded -= onOrderAdded;
             symbol.NewQuote -= onQuote;
         }
         finally
