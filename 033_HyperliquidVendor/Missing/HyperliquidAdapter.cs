@@ -73,7 +73,10 @@ internal class HyperliquidAdapter
 
     public virtual void Disconnect()
     {
-        pingTimer?.Dispose();
+        // A running tick is waited for, so no ping is sent on a closing socket.
+        using (var stopped = new ManualResetEvent(false))
+            if (pingTimer?.Dispose(stopped) == true)
+                stopped.WaitOne();
         pingTimer = null;
         if (socket != null)
         {

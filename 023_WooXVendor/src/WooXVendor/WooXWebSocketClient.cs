@@ -110,6 +110,10 @@ internal class WooXWebSocketClient
 
     internal void Disconnect()
     {
+        // The ping timer stops first, a running tick waited for, so no ping is sent on a closing socket.
+        using (var stopped = new ManualResetEvent(false))
+            if (pingTimer.Dispose(stopped))
+                stopped.WaitOne();
         // Handlers are detached before disposal, so late socket events do not reach this instance.
         processor.Stop();
         webSocket.Close();
@@ -119,8 +123,6 @@ internal class WooXWebSocketClient
         webSocket.Error -= OnError;
         webSocket.Closed -= OnClosed;
         webSocket.Dispose();
-        pingTimer.Change(-1, -1);
-        pingTimer.Dispose();
     }
 
     private void OnClosed(object sender, EventArgs e)
