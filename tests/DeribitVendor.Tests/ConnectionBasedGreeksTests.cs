@@ -26,7 +26,8 @@ public sealed class ConnectionBasedGreeksTests
         {
             fixture.Server.AddTrade(call.Id, DateTime.UtcNow.AddHours(-1), 0.05m, 3, true);
             fixture.Server.AddTrade(call.Id, DateTime.UtcNow.AddMinutes(-1), 0.07m, 2, false);
-            fixture.WaitFor(() => fixture.Server.PublishTicker(call.Id, DateTime.UtcNow, 65, 0.4, 0.0001, -20, 30, 5) > 0 && !double.IsNaN(call.IV), "the option's volatility");
+            fixture.WaitFor(() => fixture.Server.PublishTicker(call.Id, DateTime.UtcNow, 65, 0.4, 0.0001, -20, 30, 5) > 0
+                && new[] { call.IV, call.Delta, call.Gamma, call.Theta, call.Vega, call.Rho }.All(v => !double.IsNaN(v)), "the option's volatility and Greeks");
             // the ticker's day statistics (the part's Ticker) make the day bar's high, low and volume
             Assert.Equal((0.07, 0.05, 5d), (call.High, call.Low, call.Volume));
 
