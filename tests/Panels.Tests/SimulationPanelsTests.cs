@@ -89,8 +89,9 @@ public class SimulationPanelsTests
             WaitFor(() => ((EmulatorBasedHelper.CustomMessages.CustomMessageEmulatorProgress)Get(player, "CurrentProgressValue")).LastQuoteTime >= SimulationSourceVendor.Start.AddMinutes(1), "the replay's time to move");
 
             Headless.Raise(browser, "pausetext");
-            Thread.Sleep(600);
-            var paused = replay.Vendor.ServerTime;
+            // the pause reaches the replay's thread in its own time (a quote it has taken still plays): the time holds then
+            var paused = default(DateTime?);
+            WaitFor(() => { var before = replay.Vendor.ServerTime; Thread.Sleep(600); return (paused = replay.Vendor.ServerTime) == before; }, "the pause to hold the time");
             Thread.Sleep(600);
             Assert.Equal(paused, replay.Vendor.ServerTime);
 
