@@ -202,6 +202,12 @@ namespace NewsPanel
                 {
                     try
                     {
+                        // A load cancelled while queued leaves alone the items a newer one has added.
+                        if (token.IsCancellationRequested)
+                        {
+                            return;
+                        }
+
                         // Items are cleared even when the feed is not allowed or disabled, so a
                         // switched-off feed leaves no articles behind.
                         this.ClearItems?.Invoke(this.connectionId);
