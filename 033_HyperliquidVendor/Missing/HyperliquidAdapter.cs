@@ -90,12 +90,10 @@ internal class HyperliquidAdapter
 
     private void SendPing()
     {
-        // Disconnect can clear the socket while a tick runs, so the tick keeps the one it checked.
-        var current = socket;
-        if (current?.State != WebSocketState.Open)
+        if (!IsConnected)
             return;
         pingStopwatch.Restart();
-        current.Send("{\"method\":\"ping\"}");
+        socket.Send("{\"method\":\"ping\"}");
     }
 
     #endregion
