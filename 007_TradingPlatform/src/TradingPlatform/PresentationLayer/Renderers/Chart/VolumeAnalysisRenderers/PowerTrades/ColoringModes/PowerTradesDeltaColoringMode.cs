@@ -88,7 +88,7 @@ internal class PowerTradesDeltaColoringMode : IPowerTradesColoringMode, ICustomi
 
     public bool AllowPlayAlertSound
     {
-        // True if either direction's sound is enabled; GetSoundFilePath does not check which one.
+        // True if either direction's sound is enabled; GetSoundFilePath returns null for a disabled direction.
         get => allowSoundUpAlert || allowSoundDownAlert;
     }
 
@@ -206,7 +206,7 @@ internal class PowerTradesDeltaColoringMode : IPowerTradesColoringMode, ICustomi
     {
         // Uses the same rule as GetStyle: zero delta plays the up sound, missing data plays the
         // down sound.
-        return area.Data != null && area.Data.Delta >= 0 ? DeltaUpSound : DeltaDownSound;
+        return area.Data != null && area.Data.Delta >= 0 ? (allowSoundUpAlert ? DeltaUpSound : null) : (allowSoundDownAlert ? DeltaDownSound : null);
     }
 
     #region IThemeChanged Members
