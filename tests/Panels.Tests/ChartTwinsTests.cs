@@ -103,6 +103,27 @@ public class ChartTwinsTests : IDisposable
         Assert.Equal((history[2, SeekOriginHistory.End].TicksLeft, history[1, SeekOriginHistory.End].TicksLeft), lines[100]);
     });
 
+    // The cluster chart switched on, off and on again, then the chart switched to another symbol: the new history's
+    // volume analysis is calculated (the first history's calculation, released when the cluster was switched off, is
+    // not released a second time).
+    [Fact]
+    public void Cluster_chart_switched_off_and_on_calculates_the_next_symbols_volume_analysis() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = OpenChart("PE2");
+        var first = chart.MainCashItemSeries.CashItem.historicalData;
+        chart.VolumeAnalysisRenderersSet.ClusterVisible = true;
+        chart.VolumeAnalysisRenderersSet.ClusterVisible = false;
+        chart.VolumeAnalysisRenderersSet.ClusterVisible = true;
+
+        chart.Model.Symbol = VwapTestVendor.Symbol("PE3");
+        chart.RefreshChart();
+
+        for (int i = 0; i < 1200 && chart.MainCashItemSeries.CashItem.historicalData is var h && (h == first || h.VolumeAnalysisCalculationProgress?.State != VolumeAnalysisCalculationState.Finished); i++)
+            Thread.Sleep(50);
+        Assert.NotSame(first, chart.MainCashItemSeries.CashItem.historicalData);
+        Assert.Equal(VolumeAnalysisCalculationState.Finished, chart.MainCashItemSeries.CashItem.historicalData.VolumeAnalysisCalculationProgress?.State);
+    });
+
     private static object Vwap(string method, params object[] args) =>
         typeof(VwapChartTests).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, args)!;
 

@@ -1371,6 +1371,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         
         private HistoricalData historicalData;
 
+        private IVolumeAnalysisCalculationProgress releasedCalculationProgress;
+
         private IVolumeAnalysisCalculationProgress CalculationProgress
         {
             get
@@ -1395,7 +1397,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             // The historical data is read again on every call, so CalculationProgress follows
             // whatever cash item the main series holds now. A stale reference from an earlier
             // symbol is never reused.
-            historicalData = chart.MainCashItemSeries?.CashItem?.historicalData;
+            var currentHistoricalData = chart.MainCashItemSeries?.CashItem?.historicalData;
+            if (!ReferenceEquals(currentHistoricalData, historicalData))
+            {
+                this.ReleaseCalculationProgress();
+            }
+            historicalData = currentHistoricalData;
             this.chart.VolumeAnalysisRenderersSet.GeneralSettings.CurrentSymbol = this.chart.Model.Symbol;
             
             // A missing history or a Fake symbol state stops the call before any parameters are
@@ -1436,7 +1443,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     CustomStep = this.GeneralSettings.CustomStep,
                     DeltaCalculationType = VolumeProfileUtils.ConvertToDeltaCalculationType(this.chart.VolumeAnalysisRenderersSet.GeneralSettings.DeltaCalculationType, this.chart.Model.Symbol),
                     CumulativeDeltaReset = this.chart.VolumeAnalysisRenderersSet.GeneralSettings.CumulativeDeltaReset,
-                    ForceReload = forceRecalculate,
+                    ForceReload = forceRecalculate || forceReloadData,
                     CustomTickSize = chart.Model.CustomTickSize,
                     SessionsContainer = this.chart.Model.SessionsContainer,
                     TimeZone = this.chart.Model.CurrentTimeZone,
@@ -1598,11 +1605,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// </summary>
         private void ReleaseCalculationProgress()
         {
-            if (CalculationProgress == null)
+            // The history keeps a released calculation, so it is not aborted or disposed a second time.
+            if (CalculationProgress == null || CalculationProgress == releasedCalculationProgress)
             {
                 return;
             }
 
+            releasedCalculationProgress = CalculationProgress;
             CalculationProgress.StateChanged -= this.CalculationProgress_StateChanged;
             CalculationProgress.ProgressChanged -= this.CalculationProgress_ProgressChanged;
             // Loading is aborted before disposal so that a calculation still in progress stops
