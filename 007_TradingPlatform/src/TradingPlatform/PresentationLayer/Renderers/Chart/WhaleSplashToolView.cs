@@ -236,7 +236,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         }
 
         private void OnStartStopClick(냣.냣냂 button) {
-            if (dataCacheTool is WhaleSplashDataCacheTool w && chart != null)
+            if (dataCacheTool is WhaleSplashDataCacheTool w && chart != null && w.whaleSplashStrategy != null)
             {
                 // Both Stopped and NotStarted count as startable; any other state is treated as
                 // running and stops the strategy.
@@ -255,7 +255,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         }
 
         private void OnSettingsClick(냣.냣냂 button) {
-            if (dataCacheTool is WhaleSplashDataCacheTool w && chart != null)
+            if (dataCacheTool is WhaleSplashDataCacheTool w && chart != null && w.whaleSplashStrategy != null)
             {
                 Application.Instance.SendCommand(new ApplicationCommandOpenPlugin()
                 {
