@@ -165,9 +165,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.scaleSettings = new ChartNumberScaleRendererSettings();
 
             this.xscale = this.TimeRendererFactory(this.scaleSettings);
-            // The x scale is not docked, so the container does not reserve space for it; only its
+            // The x scale is docked at the bottom, so the container reserves space for it; only its
             // 25-pixel height is set.
-            this.xscale.Docking = DockStyle.None;
+            this.xscale.Docking = DockStyle.Bottom;
             this.xscale.Size = new Size(0, 25);
 
             this.yscale = new ChartNumberVerticalScaleRenderer(this.scaleSettings);
