@@ -1225,17 +1225,21 @@ public abstract class AbstractTree<TNode> : BackgroundRenderer, ILocalizable, ID
     public void RemoveNode(TNode node)
     {
         List<TNode> parentNodes = null;
+        List<TreeNode> parentChildNodes = null;
         var toplevelparent = FindParentNode(node, null);
 
         if (toplevelparent != null)
-            parentNodes = toplevelparent.Nodes as List<TNode>;
+            parentChildNodes = toplevelparent.Nodes;
         else if (this._nodes.Contains(node))
             parentNodes = this._nodes;
 
-        if (parentNodes != null)
+        if (parentNodes != null || parentChildNodes != null)
         {
             node.Selected = false;
-            parentNodes.Remove(node);
+            if (parentChildNodes != null)
+                parentChildNodes.Remove(node);
+            else
+                parentNodes.Remove(node);
 
             if (this.selectedNodes.Contains(node))
                 this.selectedNodes.Remove(node);
