@@ -461,7 +461,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.GDI.Tree
 		{
 			if (A == B)
 				return 0;
-			return A.ToString().CompareTo(B.ToString());
+			return string.Compare(A.ToString(), B.ToString());
 		}
 	}
 }
