@@ -58,7 +58,7 @@ internal sealed class GraphicsThreadWorker : IDisposable
 
     private void DrawBitmaps(CancellationToken ct)
     {
-        while (true)
+        while (!ct.IsCancellationRequested)
         {
             try
             {
@@ -80,6 +80,7 @@ internal sealed class GraphicsThreadWorker : IDisposable
             }
             catch (Exception)
             {
+                Thread.Sleep(10);
             }
         }
     }
