@@ -59,9 +59,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Helpers
 				return;
 			}
 			decimal border = (decimal)((direction == VariableTickMovemementType.Right) ? variableTick.RightBorder : variableTick.LeftBorder);
-			// This step omits ignoreFractionalTicks, so the count of ticks used up can differ from
-			// the step used on line 633.
-			decimal passedTicks = Math.Abs(border - price) / GetTickStep(symbol, (decimal)variableTick.TickSize, customTickSize);
+			// This step uses the same tick step as the move above to count the ticks used up.
+			decimal passedTicks = Math.Abs(border - price) / GetTickStep(symbol, (decimal)variableTick.TickSize, customTickSize, ignoreFractionalTicks);
 			// Starting exactly on a border consumes zero ticks; ticksLeft is zeroed here to stop
 			// the recursion from looping on the same border.
 			if (passedTicks == 0)
