@@ -777,6 +777,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView.Renderers.Posit
             {
                 dataObject.PositionsCountChanged -= updateVisibility;
             }
+
+            if (account != null)
+            {
+                account.Updated -= onUpdate;
+            }
         }
 
         #region Interface Implementation - ICustomizable
