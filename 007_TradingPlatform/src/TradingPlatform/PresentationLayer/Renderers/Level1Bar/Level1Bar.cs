@@ -559,7 +559,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Level1Bar
 			base.ClientRectangle.Inflate(0, -3);
 			if (HeaderFont != null && ValueFont != null)
 			{
-				labelWidth = (int)gr.MeasureString(HeaderText, HeaderFont, int.MaxValue, noWrapStringFormat).Width + 1;
+				if (string.IsNullOrEmpty(localizedHeader))
+				{
+					localizedHeader = HeaderText;
+				}
+				labelWidth = (int)gr.MeasureString(localizedHeader, HeaderFont, int.MaxValue, noWrapStringFormat).Width + 1;
 				int measuredValueWidth = (int)gr.MeasureString(ValueText, ValueFont).Width + 1;
 				// Value width only grows while the font stays the same, so tiles don't jitter as
 				// digits change. It resets to the measured width when the font changes or after
