@@ -1020,17 +1020,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
 				var topTotalBidsSize = 0d;
 				var topMaxBidSize = 0d;
-				// The minimums start at 0 and only a smaller value replaces them. With
-				// non-negative sizes they stay 0.
-				var topMinBidSize = 0d;
+				// The minimums start at double.MaxValue so the first level replaces them. An
+				// empty book reports 0.
+				var topMinBidSize = double.MaxValue;
 
 				var topAllBidsCount = 0d;
 				var topMaxBidCount = 0d;
-				var topMinBidCount = 0d;
+				var topMinBidCount = double.MaxValue;
 
 				var topTotalBidsMoney = 0d;
 				var topMaxBidMoney = 0d;
-				var topMinBidMoney = 0d;
+				var topMinBidMoney = double.MaxValue;
 
 				foreach (Level2Item item in topData)
 				{
@@ -1087,29 +1087,29 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
 				this.AsksTotal = topTotalBidsSize;
 				this.MaxAskSize = topMaxBidSize;
-				this.MinAskSize = topMinBidSize;
+				this.MinAskSize = topMinBidSize == double.MaxValue ? 0d : topMinBidSize;
 
 				this.AsksCountTotal = topAllBidsCount;
 				this.MaxAskCount = topMaxBidCount;
-				this.MinAskCount = topMinBidCount;
+				this.MinAskCount = topMinBidCount == double.MaxValue ? 0d : topMinBidCount;
 
 				this.AsksMoneyTotal = topTotalBidsMoney;
 				this.MaxAskMoney = topMaxBidMoney;
-				this.MinAskMoney = topMinBidMoney;
+				this.MinAskMoney = topMinBidMoney == double.MaxValue ? 0d : topMinBidMoney;
 
 				var bottomData = depthOfMarketAggregatedCollections.Bids;
 
 				var bottomTotalBidsSize = 0d;
 				var bottomMaxBidSize = 0d;
-				var bottomMinBidSize = 0d;
+				var bottomMinBidSize = double.MaxValue;
 
 				var bottomAllBidsCount = 0d;
 				var bottomMaxBidCount = 0d;
-				var bottomMinBidCount = 0d;
+				var bottomMinBidCount = double.MaxValue;
 
 				var bottomTotalBidsMoney = 0d;
 				var bottomMaxBidMoney = 0d;
-				var bottomMinBidMoney = 0d;
+				var bottomMinBidMoney = double.MaxValue;
 
 				foreach (Level2Item item in bottomData)
 				{
@@ -1164,15 +1164,15 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 
 				this.BidsTotal = bottomTotalBidsSize;
 				this.MaxBidSize = bottomMaxBidSize;
-				this.MinBidSize = bottomMinBidSize;
+				this.MinBidSize = bottomMinBidSize == double.MaxValue ? 0d : bottomMinBidSize;
 
 				this.BidsCountTotal = bottomAllBidsCount;
 				this.MaxBidCount = bottomMaxBidCount;
-				this.MinBidCount = bottomMinBidCount;
+				this.MinBidCount = bottomMinBidCount == double.MaxValue ? 0d : bottomMinBidCount;
 
 				this.BidsMoneyTotal = bottomTotalBidsMoney;
 				this.MaxBidMoney = bottomMaxBidMoney;
-				this.MinBidMoney = bottomMinBidMoney;
+				this.MinBidMoney = bottomMinBidMoney == double.MaxValue ? 0d : bottomMinBidMoney;
 
 				if (bottomData.Length != 0)
 				{
@@ -2447,6 +2447,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 			this.LiquidityChangesCache.Dispose();
 
 			this.vwapIndicatorDataReader.Dispose();
+
+			this.PositionInQueueCalculator?.Dispose();
 
 			base.Dispose();
 		}
