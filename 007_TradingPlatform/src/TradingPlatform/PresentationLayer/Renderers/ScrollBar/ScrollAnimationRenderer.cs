@@ -43,20 +43,23 @@ namespace TradingPlatform.PresentationLayer.Renderers.ScrollBar
 
             containerRedrawDelegate = redrawDelegate;
 
-            // Subscribes to an application-wide timer; nothing here unsubscribes.
-            Application.Instance.AnimationTimerTick += AnimationTimerElapsed;
+            // The application-wide timer is subscribed only while a fade is running.
         }
 
         public void AnimateScrollHide(int value = TRANSPARENCY_FULLY_TRANSPARENT)
         {
             finalHideTransparency = value;
             currentState = AnimationState.Hide;
+            Application.Instance.AnimationTimerTick -= AnimationTimerElapsed;
+            Application.Instance.AnimationTimerTick += AnimationTimerElapsed;
         }
 
         public void AnimateScrollShow(int value = TRANSPARENCY_FULLY_VISIBLE)
         {
             finalShowTransparency = value;
             currentState = AnimationState.Show;
+            Application.Instance.AnimationTimerTick -= AnimationTimerElapsed;
+            Application.Instance.AnimationTimerTick += AnimationTimerElapsed;
         }
 
         private void AnimationTimerElapsed()
@@ -77,6 +80,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.ScrollBar
                     // argument fades fully.
                     finalShowTransparency = TRANSPARENCY_FULLY_VISIBLE;
                     currentState = AnimationState.Static;
+                    Application.Instance.AnimationTimerTick -= AnimationTimerElapsed;
                     containerRedrawDelegate();
                 }
             }
@@ -95,6 +99,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.ScrollBar
                     CurrentScrollTransparency = finalHideTransparency;
                     finalHideTransparency = TRANSPARENCY_FULLY_TRANSPARENT;
                     currentState = AnimationState.Static;
+                    Application.Instance.AnimationTimerTick -= AnimationTimerElapsed;
                     containerRedrawDelegate();
                 }
             }
