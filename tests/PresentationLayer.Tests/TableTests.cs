@@ -202,6 +202,18 @@ public class TableTests
     }
 
     [Fact]
+    public void ARowAlertKeepsItsNameThroughSavingAndLoading()
+    {
+        var table = Open(("A", 1.0)).Table;
+        var alert = new TableAlert { IsColoringAlert = true, Name = "Bob's & Co" };
+        table.alerts.alerts.Add(alert);
+
+        table.alerts.Settings = table.alerts.Settings;   // saved with the panel, then loaded
+
+        Assert.Equal(alert.Name, table.alerts.alerts.Single(a => a.IsColoringAlert).Name);
+    }
+
+    [Fact]
     public void SelectingARowPublishesItsSymbolToTheLinkedGroup()
     {
         var plugin = Open(("TA", 1.0), ("TB", 2.0));

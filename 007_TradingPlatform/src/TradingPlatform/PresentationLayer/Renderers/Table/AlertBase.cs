@@ -43,7 +43,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             get { return name; }
             // The name is stored HTML-encoded, so reading it back yields the encoded form, and
-            // Clone passes it through encoding again.
+            // Clone copies that stored form directly.
             set { name = WebUtility.HtmlEncode(value); }
         }
         public bool FilterAlert
@@ -120,9 +120,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         {
             var alert = CreateInstance();
 
-            // Clone copies ExpiryTime but not Expire, so the copy keeps the Expire value set by
-            // its constructor.
-            alert.Name = Name;
+            // Clone copies both Expire and ExpiryTime, so the copy expires as the source does.
+            alert.name = name;
+            alert.Expire = Expire;
             alert.Enabled = Enabled;
             alert.FilterAlert = FilterAlert;
             alert.SearchAlert = SearchAlert;
@@ -249,7 +249,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                     var settings = new SettingsHolder(value);
                     // Name and Enabled are required entries; the other flags keep their current
                     // values when absent.
-                    Name = settings[g.qf.냺()].Value.ToString();
+                    name = settings[g.qf.냺()].Value.ToString();
                     Enabled = (bool)settings[g.qf.냶낦()].Value;
                     if (settings.TryGetValue(g.qf.냣넉(), out var setting))
                         FilterAlert = (bool)setting.Value;
