@@ -1040,7 +1040,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
             if (this.ReadOnly)
             {
-                gr.FillRectangle(new SolidBrush(Plugins.Application.Instance.Themes.SelectedTheme.AccentColor), ClientRectangle);
+                gr.DrawRectangle(new Pen(Plugins.Application.Instance.Themes.SelectedTheme.AccentColor), ClientRectangle.X, ClientRectangle.Y, ClientRectangle.Width - 1, ClientRectangle.Height - 1);
             }
 
             // DRAWING VERTICAL SCROLL
