@@ -406,11 +406,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                     if (alert.ToRemove)
                     {
                         arertsData.Remove(alert);
-                        // First throws when no stored alert has this ID; the exception skips every
-                        // remaining entry and both Apply calls below, and is logged by the catch
-                        // at the end.
-                        var curAlert = alerts.alerts.First(x => x.ID == alert.ID);
-                        alerts.alerts.Remove(curAlert);
+                        // When no stored alert has this ID there is nothing to remove, and the
+                        // remaining entries are still processed.
+                        var curAlert = alerts.alerts.FirstOrDefault(x => x.ID == alert.ID);
+                        if (curAlert != null)
+                            alerts.alerts.Remove(curAlert);
                         continue;
                     }
 
