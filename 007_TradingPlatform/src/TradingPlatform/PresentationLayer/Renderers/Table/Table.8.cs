@@ -128,10 +128,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         /// </summary>
         public void RemoveCustomColumn(TableColumnCustom column)
         {
-            // No definition is removed here. The definitions array only ever grows in
-            // ReloadColumnDefinition, so after a removal it can hold more entries than there are
-            // columns.
-            this.columns.Remove(column);
+            // The column's definition is removed at the same position, so the definitions stay
+            // aligned with the remaining columns.
+            int index = this.columns.IndexOf(column);
+            if (this.columns.Remove(column) && index < this.ColumnDefinitions.Length)
+                this.ColumnDefinitions = this.ColumnDefinitions.Where((d, i) => i != index).ToArray();
             this.ReloadColumnDefinition();
         }
 
