@@ -279,7 +279,7 @@ public partial class Table : BackgroundRenderer, IDisposable, ICustomizable, ICo
 		{
 			columnMovingStarted = true;
 			movingType = TableMovingType.ColumnMoving;
-			ActiveColumnIndex = HitTest(e.Location).ColumnIndex;
+			ActiveColumnIndex = HitTest(mouseDownLocation).ColumnIndex;
 			if (ActiveColumnIndex != -1)
 			{
 				// Keeps the grab point inside the header, so the dragged header doesn't jump to
