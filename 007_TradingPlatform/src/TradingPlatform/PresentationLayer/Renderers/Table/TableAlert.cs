@@ -554,13 +554,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                                     {
                                         if (columnType == TableComparingType.String)
                                         {
-                                            // Only the cell side is lower-cased, and the condition
-                                            // text is used as stored. An uppercase condition value
-                                            // can therefore never match. A null or empty cell
+                                            // Both the cell and the condition text are lower-cased,
+                                            // so Contains is case-insensitive. A null or empty cell
                                             // fails Contains.
                                             string text5 = tableItem.QuickTableRow.cells[tableAlertCondition.ColumnIndex].FormattedValue;
                                             if (text5 != null) text5 = text5.ToLower();
-                                            if (!string.IsNullOrEmpty(text5) && text5.Contains(tableAlertCondition.ConditionObject.value))
+                                            if (!string.IsNullOrEmpty(text5) && text5.Contains(tableAlertCondition.ConditionObject.value.ToLower()))
                                                 continue;
                                         }
                                         // Contains on a column that is not a String column always
@@ -577,7 +576,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
                                             // A null or empty cell counts as not containing the
                                             // value, so it passes NotContains. Columns that are
                                             // not String columns fail.
-                                            if (!(!string.IsNullOrEmpty(text6) && text6.Contains(tableAlertCondition.ConditionObject.value)))
+                                            if (!(!string.IsNullOrEmpty(text6) && text6.Contains(tableAlertCondition.ConditionObject.value.ToLower())))
                                                 continue;
                                         }
                                         flag = false;
