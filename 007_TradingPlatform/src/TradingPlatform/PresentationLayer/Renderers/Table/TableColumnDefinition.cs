@@ -60,6 +60,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
             bool hidden = false, bool beginGroupFlag = false, double emptyValue = 0d, int maxFilterIndex = 30)
         {
             HeaderKey = headerKey;
+            ColumnType = (TableComparingType)columnType;
             ShowTotal = showTotal;
             Width = width;
             Visible = visible;
