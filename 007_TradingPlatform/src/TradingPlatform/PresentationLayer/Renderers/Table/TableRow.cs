@@ -148,7 +148,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 
                 // While drawing is suspended the item may still be painted, so its disposal is
                 // queued on the table instead of done now.
-                if (item is IDisposable disposable)
+                if ((table == null || table.DisposeItemOnRemove) && item is IDisposable disposable)
                 {
                     if (table.SuspendDrawing)
                         table.itemsToDispose.Add(disposable);
