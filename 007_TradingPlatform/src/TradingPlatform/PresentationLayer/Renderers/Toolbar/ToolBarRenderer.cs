@@ -227,24 +227,21 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
                             prevItemVisible = true;
                         }
 
+                        // When the row index grows, the cursor goes back to the right edge. rowY
+                        // is offset by the item's height, and the horizontal limit is taken from
+                        // whichever row was placed last.
+                        if (item.RowIndex > rowIndex)
+                        {
+                            rowX = x;
+                            rowY += item.ClientRectangle.Height + item.Padding;
+                            rowIndex = item.RowIndex;
+                        }
                         item.CalcClientRectangle(rowX, rowY, gr);
                         // Right items are laid out from the right edge leftward, so the rectangle
                         // computed at rowX is shifted by its own width to end at rowX.
                         item.ClientRectangle.X -= item.ClientRectangle.Width;
                         item.Draw(gr);
-                        // When the row index grows, the cursor goes back to the right edge. rowY
-                        // is offset by the item's Y, and the horizontal limit is taken from
-                        // whichever row was placed last.
-                        if (item.RowIndex > rowIndex)
-                        {
-                            rowX = x;
-                            rowY += item.ClientRectangle.Y;
-                            rowIndex = item.RowIndex;
-                        }
-                        else
-                        {
-                            rowX -= item.ClientRectangle.Width + item.Padding;
-                        }
+                        rowX -= item.ClientRectangle.Width + item.Padding;
                     }
 
                     // The left edge of the last right-aligned item becomes the right limit for the
@@ -325,11 +322,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
                                     }
                                 }
 
-                                // Overflow is measured against the full inner width rather than
-                                // the clip limit, so the space taken by right-aligned items is not
-                                // counted here. Example: items reaching x=900 in a 800-wide bar
-                                // with right padding 4 give 104 pixels that cannot be shown.
-                                var diff = (int)(allItemsRight - (width - Padding.Right));
+                                // Overflow is measured against the lower of the right padding
+                                // edge and the left edge of the right group. Example: items
+                                // reaching x=900 with a limit of 796 give 104 hidden pixels.
+                                var diff = (int)(allItemsRight - Math.Min(width - Padding.Right, currentHorisontalLimit));
                                 if (diff > 0)
                                 {
                                     NotFitedPixels = diff;
