@@ -189,8 +189,8 @@ internal sealed class ReplayDataSourceBarEveryTick : ReplayDataSource
             case EmulatorBasedHelper.EveryPriceInsideBarDirection.Down:
                 for (var i = 0; i < pricesInBar; i++)
                 {
-                    // A Down bar walks from High toward Low one tick at a time.
-                    var price = bar.High - i * tickSize;
+                    // A Down bar walks from High toward Low, tickDistribution ticks at a time.
+                    var price = bar.High - i * tickDistribution * tickSize;
                     result.Add(new QuotesHolder
                     {
                         Dom = new DomWrapper
@@ -222,8 +222,8 @@ internal sealed class ReplayDataSourceBarEveryTick : ReplayDataSource
             case EmulatorBasedHelper.EveryPriceInsideBarDirection.Up:
                 for (var i = 0; i < pricesInBar; i++)
                 {
-                    // An Up bar walks from Low toward High one tick at a time.
-                    var price = bar.Low + i * tickSize;
+                    // An Up bar walks from Low toward High, tickDistribution ticks at a time.
+                    var price = bar.Low + i * tickDistribution * tickSize;
                     result.Add(new QuotesHolder
                     {
                         Dom = new DomWrapper
