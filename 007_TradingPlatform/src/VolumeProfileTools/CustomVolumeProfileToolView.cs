@@ -84,7 +84,7 @@ namespace VolumeProfileTools
         {
             // The chart is only known at draw time, so the first draw binds the step selector and
             // mouse handlers to it.
-            if (currentChart == null)
+            if (currentChart == null && param != null)
             {
                 currentChart = param.EvnorixChart;
                 stepSelector.Chart = currentChart;
@@ -98,8 +98,8 @@ namespace VolumeProfileTools
                 return;
             }
 
-            // The footprint counts as visible when either edge overlaps the window horizontally.
-            bool isVisibleFootprint = profileRectangle.Left < ww.Rectangle.Right || profileRectangle.Right > ww.Rectangle.Left;
+            // The footprint counts as visible when it overlaps the window horizontally.
+            bool isVisibleFootprint = profileRectangle.Left < ww.Rectangle.Right && profileRectangle.Right > ww.Rectangle.Left;
 
             // A recalculation is requested by finishing a move, finishing creation, or a settings
             // change; it runs here once and the flags are cleared even when no request is sent.
