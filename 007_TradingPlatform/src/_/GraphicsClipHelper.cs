@@ -64,9 +64,8 @@ namespace 난
 
         public static void DrawPolygonClamped(this Graphics graphics, Pen pen, Point[] points, Rectangle visibleRect)
         {
-            // Polygons with fewer than four points are skipped here, while the clipped variants
-            // accept three.
-            if (points.Length < 4)
+            // Polygons with fewer than three points are skipped here, as in the clipped variants.
+            if (points.Length < 3)
             {
                 return;
             }
@@ -82,7 +81,7 @@ namespace 난
 
         public static void FillPolygonClamped(this Graphics graphics, Brush brush, Point[] points, Rectangle visibleRect)
         {
-            if (points.Length < 4)
+            if (points.Length < 3)
             {
                 return;
             }
