@@ -253,7 +253,7 @@ namespace 난
             }
         }
 
-        public new IList<SettingItem> Settings
+        public override IList<SettingItem> Settings
         {
             get
             {
