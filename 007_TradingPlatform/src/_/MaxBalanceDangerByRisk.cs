@@ -25,8 +25,7 @@ namespace 냣
             // 50 against a limit of 200 gives 0.25.
             var value = CalculateRiskValue(measure.Symbol, Side.Buy, measure.Prices.From, measure.Prices.To, measure.Quantity) / measure.MaxRiskAmount;
 
-            return measure.Symbol.QuotingCurrency?.FormatPrice(value)
-                   ?? value.ToString("N2");
+            return value.ToString("N2");
         }
 
         internal static double CalculateRiskValue(Symbol symbol, Side side, double fromPrice, double toPrice, double quantity)
