@@ -42,8 +42,9 @@ namespace 냣
             TradingPlatform.BusinessLayer.OrderType orderType = orderTypeProvider.OrderType;
             // Parameters come from TickAsync; nothing is drawn until it has produced them for a
             // valid price and order type.
-            if (!double.IsNaN(num) && orderType != null && placeOrderParameters != null && placeOrderParameters.Symbol != null) {
-                string text = orderType.Abbreviation + g.qf.냣낮() + placeOrderParameters.Symbol.FormatQuantity(placeOrderParameters.Quantity, Application.Instance.NeedDisplayQuantityInLots(placeOrderParameters.Symbol.SymbolType), TradingPlatform.PresentationLayer.Renderers.Scalper.ScalperRendererBase.AbbreviateVolumes);
+            PlaceOrderRequestParameters parameters = placeOrderParameters;
+            if (!double.IsNaN(num) && orderType != null && parameters != null && parameters.Symbol != null) {
+                string text = orderType.Abbreviation + g.qf.냣낮() + parameters.Symbol.FormatQuantity(parameters.Quantity, Application.Instance.NeedDisplayQuantityInLots(parameters.Symbol.SymbolType), TradingPlatform.PresentationLayer.Renderers.Scalper.ScalperRendererBase.AbbreviateVolumes);
                 Point curCursorLocation = cursorProvider.CurCursorLocation;
                 // The hint sits 10 px right and 18 px below the cursor, 15 px high, with 4 px
                 // added to the measured text width.
