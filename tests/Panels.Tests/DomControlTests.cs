@@ -22,6 +22,8 @@ public class DomControlTestVendor : Vendor
     public readonly List<string> Cancelled = new();
     public readonly List<ModifyOrderRequestParameters> Modified = new();
     public readonly List<string> Closed = new();
+    /// <summary>The orders whose modify and cancel the broker rejects.</summary>
+    public readonly HashSet<string> Rejected = new();
     public readonly List<Last> History = new();
     private readonly Dictionary<string, (double Bid, double Ask)> quotes = new();
     private int lastId;
@@ -88,6 +90,9 @@ public class DomControlTestVendor : Vendor
     {
         lock (this.Modified)
             this.Modified.Add(parameters);
+        lock (this.Rejected)
+            if (this.Rejected.Contains(parameters.OrderId))
+                return TradingOperationResult.CreateError(parameters.RequestId, "rejected");
         return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
     }
 
@@ -103,6 +108,9 @@ public class DomControlTestVendor : Vendor
     {
         lock (this.Cancelled)
             this.Cancelled.Add(parameters.OrderId);
+        lock (this.Rejected)
+            if (this.Rejected.Contains(parameters.OrderId))
+                return TradingOperationResult.CreateError(parameters.RequestId, "rejected");
         this.PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
         return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
     }
@@ -274,6 +282,52 @@ public class DomControlTests
         lock (vendor.Modified)
             modified = vendor.Modified.Last(m => m.OrderId == order.Id);
         Assert.Equal((99d, 101.5), (modified.Price, modified.TakeProfit.Price));
+    }
+
+    // When the broker rejects the modify of a dragged order, or its cancel, the order's tool is free again (it stayed
+    // pending: it could no longer be dragged, nor its SL/TP edited).
+    [Fact]
+    public void Dom_control_order_tool_is_free_again_when_the_broker_rejects_its_modify_or_cancel()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMR" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, null);
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        var model = Field<DOMDataModelBase>(control, "dataModel");
+        lock (model.ObjectSynchronizer)
+            model.RecalculateItems();
+
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 99, Quantity = 1, TimeInForce = TimeInForce.GTC });
+        var buy = Field<ScalperColumnRendererBase>(control, "bestBidRenderer");
+        var byPrice = Field<System.Collections.IDictionary>(buy, "_visibleObjectsByPrice");
+        Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(99d), 60000));
+        var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
+        lock (vendor.Rejected)
+            vendor.Rejected.Add(order.Id);
+        var tool = byPrice[99d]!;
+        bool Pending() => (bool)tool.GetType().GetProperty("PendingModify")!.GetValue(tool)!;
+        int x = buy.Rectangle.X + buy.Rectangle.Width / 2;
+        Point At(double price) => new(x, model.PriceToPixel(buy.Rectangle.Top, price) + 3);
+
+        Mouse(control, "OnMouseMove", NativeMouseButtons.None, At(99));
+        Mouse(control, "OnMouseDown", NativeMouseButtons.Left, At(99));
+        Mouse(control, "OnMouseMove", NativeMouseButtons.Left, At(98.5));
+        Mouse(control, "OnMouseUp", NativeMouseButtons.Left, At(98.5));
+        Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Modified) return vendor.Modified.Any(m => m.OrderId == order.Id); }, 60000));
+        Assert.True(SpinWait.SpinUntil(() => !Pending() && byPrice.Contains(99d), 20000));
+
+        Click(control, NativeMouseButtons.Right, At(99));
+        Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Cancelled) return vendor.Cancelled.Contains(order.Id); }, 60000));
+        Assert.True(SpinWait.SpinUntil(() => !Pending(), 20000));
     }
 
     // A position opened through the core stands in the DOM's buy column as the repository's position tool at its open

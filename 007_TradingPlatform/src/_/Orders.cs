@@ -288,14 +288,12 @@ namespace 냤
                 }
             };
             Action confirmoptAction = null;
-            // Runs on a worker thread and resets the visuals only on Success. On a failed modify,
-            // PendingModify stays true.
+            // Runs on a worker thread and resets the visuals once the modify returns, whether it
+            // succeeded or not.
             Action doAction = () =>
             {
-                if (TradingPlatform.BusinessLayer.Core.Instance.ModifyOrder(this.낒낻냜 as TradingPlatform.BusinessLayer.ModifyOrderRequestParameters).Status == TradingPlatform.BusinessLayer.TradingOperationResultStatus.Success)
-                {
-                    confirmAction();
-                }
+                TradingPlatform.BusinessLayer.Core.Instance.ModifyOrder(this.낒낻냜 as TradingPlatform.BusinessLayer.ModifyOrderRequestParameters);
+                confirmAction();
             };
             TradingPlatform.PresentationLayer.Plugins.MessageBoxCallback confirmCallback = result =>
             {
@@ -472,8 +470,15 @@ namespace 냤
             }
             else
             {
-                // Cancel is sent off the UI thread. PendingModify is not cleared here.
-                Task.Factory.StartNew(this.SendCancelOrder);
+                // Cancel is sent off the UI thread. PendingModify is cleared only if the cancel
+                // does not succeed.
+                Task.Factory.StartNew(() =>
+                {
+                    if (this.SendCancelOrder().Status != TradingPlatform.BusinessLayer.TradingOperationResultStatus.Success)
+                    {
+                        this.PendingModify = false;
+                    }
+                });
             }
         }
 

@@ -363,9 +363,9 @@ internal class 냤냨 : 냤냃
 				{
 					return;
 				}
-				// The order is sent off the UI thread. PendingModify is cleared only when the
-				// result is Success, so after a failure the marker stays pending.
-				Task.Run(()=>{ if (Core.Instance.ModifyOrder(p).Status == TradingOperationResultStatus.Success){PendingModify = false;}});
+				// The order is sent off the UI thread. PendingModify is cleared once the result
+				// comes back, whether it succeeded or not.
+				Task.Run(()=>{ Core.Instance.ModifyOrder(p); PendingModify = false;});
 			};
 			Application.Instance.Notifications.ShowConfirmation(p.OrderType?.GetConfirmMessage(p, new FormatSettings() { DisplayQuantityInLots = Application.Instance.NeedDisplayQuantityInLots(p.Symbol.SymbolType) }), pc, OnpaStrings.ConfirmSLMoving);
 			return;
