@@ -7,7 +7,7 @@ namespace 냣
 
     class PercentRiskDistance : 냣냎
     {
-        protected override string LabelText => nameof(PriceRiskDistance);
+        protected override string LabelText => nameof(PercentRiskDistance);
 
         public PercentRiskDistance(냣냶 tool) : base(tool)
         {
