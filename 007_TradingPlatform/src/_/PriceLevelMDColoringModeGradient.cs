@@ -125,9 +125,9 @@ namespace 넎
 				if (currentCommulativeGradientSizePosition >= gradientSize)
 				{
 					tier = tier + 1;
-					// Resetting here means the level that opened the tier does not count toward
-					// the new band's width.
-					gradientSizeCommulative = 0;
+					// The new band starts at the level that opened the tier, so its width counts
+					// toward the new band's width.
+					gradientSizeCommulative = totalGradientWidth;
 
 					if (tier > tierList.Count - 1)
 					{
