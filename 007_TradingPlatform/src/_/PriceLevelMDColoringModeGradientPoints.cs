@@ -111,9 +111,8 @@ namespace 냣
 		private void Prepare(Level2Item[] level2Items, List<Tier> tierList, Dictionary<int, (Color colorBd, Color colorFr)> cache)
 		{
 			var tier = -1;
-			// Starts at 0, so a first row priced 0 does not advance, and tier stays -1; the index
-			// then throws.
-			double key = 0;
+			// Starts at NaN, so the first row always differs and advances tier to 0.
+			double key = double.NaN;
 
 			for (int i = 0; i < level2Items.Length; i++)
 			{
