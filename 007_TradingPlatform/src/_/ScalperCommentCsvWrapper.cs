@@ -64,10 +64,10 @@ namespace 냣
                                 string font = Font(comment.Font);
                                 string fontColor = Color(comment.TextColor);
                                 string backColor = Color(comment.BackColor);
-                                // Comment text is written without quoting. A comment containing
-                                // the field delimiter or a quote character will not read back as a
-                                // single field.
-                                writer.WriteLine($"{cache.Symbol.Id}{g.qf.내()}{cache.Symbol.Connection.VendorName}{g.qf.냣넁()}{price}{g.qf.냣넏()}{comment.Comment}{g.qf.냣넏()}{CustomStyle}{g.qf.냣넏()}{font}{g.qf.냣넏()}{fontColor}{g.qf.냣넏()}{backColor}{g.qf.냣냧()}");
+                                // Quote characters in the comment text are doubled so that the
+                                // quoted field reads back as a single field.
+                                string commentText = comment.Comment?.Replace("\"", "\"\"");
+                                writer.WriteLine($"{cache.Symbol.Id}{g.qf.내()}{cache.Symbol.Connection.VendorName}{g.qf.냣넁()}{price}{g.qf.냣넏()}{commentText}{g.qf.냣넏()}{CustomStyle}{g.qf.냣넏()}{font}{g.qf.냣넏()}{fontColor}{g.qf.냣넏()}{backColor}{g.qf.냣냧()}");
                             }
                         }
                     }
