@@ -31,6 +31,7 @@ namespace 냤 {
 							var dataItemBGBrush = new SolidBrush(mDDataItem.BackColor);
 
 							gr.FillRectangle(dataItemBGBrush, dataItemRectangle);
+							dataItemBGBrush.Dispose();
 
 							if (낒넑낤.GridType == GridType.Horizontal) {
 								// The grid line goes on the cell's last pixel row, inside the
@@ -44,6 +45,7 @@ namespace 냤 {
 							if (!string.IsNullOrEmpty(mDDataItem.Broker)) {
 								gr.DrawString(mDDataItem.Broker, 낒넑낤.MainTextFont, itemTextBrush, dataItemRectangle, brokerFormat);
 							}
+							itemTextBrush.Dispose();
 
 						}
 					}

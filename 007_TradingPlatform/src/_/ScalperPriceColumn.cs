@@ -32,6 +32,7 @@ namespace 냤 {
 							var dataItemBGBrush = new SolidBrush(mDDataItem.BackColor);
 
 							gr.FillRectangle(dataItemBGBrush, dataItemRectangle);
+							dataItemBGBrush.Dispose();
 
 							if (낒넑낤.GridType == GridType.Horizontal) {
 								// The line stays inside the row on its bottom pixel, so the next
@@ -45,6 +46,7 @@ namespace 냤 {
 							var infoPrice = 낒날넎.Symbol.FormatPrice(mDDataItem.낒냤냧);
 
 							gr.DrawString(infoPrice, 낒넑낤.MainTextFont, itemTextBrush, dataItemRectangle, priceFormat);
+							itemTextBrush.Dispose();
 						}
 					}
 				}

@@ -32,6 +32,7 @@ namespace 냤 {
 							var dataItemBGBrush = new SolidBrush(mDDataItem.BackColor);
 
 							gr.FillRectangle(dataItemBGBrush, dataItemRectangle);
+							dataItemBGBrush.Dispose();
 
 							if (낒넑낤.GridType == GridType.Horizontal) {
 								// The separator sits on the row's last pixel line, inside the row.
@@ -44,6 +45,7 @@ namespace 냤 {
 							var infoQuantity = 낒넑낤.FormattedValueProvider.FormatQuantity(mDDataItem.낒냤넏, dataModel.Symbol, Application.Instance.NeedDisplayQuantityInLots(dataModel.Symbol.SymbolType));
 
 							gr.DrawString(infoQuantity, 낒넑낤.MainTextFont, itemTextBrush, dataItemRectangle, quantityFormat);
+							itemTextBrush.Dispose();
 						}
 					}
 				}

@@ -33,6 +33,7 @@ namespace 냤 {
 							var dataItemBGBrush = new SolidBrush(mDDataItem.BackColor);
 
 							gr.FillRectangle(dataItemBGBrush, dataItemRectangle);
+							dataItemBGBrush.Dispose();
 
 							if (낒넑낤.GridType == GridType.Horizontal) {
 								// The line is drawn one pixel above Bottom so it stays inside the
@@ -45,6 +46,7 @@ namespace 냤 {
 							// time zone before formatting.
 							var infoTime = Core.Instance.TimeUtils.GetFormatedLongTimeWithMilliseconds(Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone(mDDataItem.QuoteDateTime));
 							gr.DrawString(infoTime, 낒넑낤.MainTextFont, itemTextBrush, dataItemRectangle, timeFormat);
+							itemTextBrush.Dispose();
 						}
 					}
 				}
