@@ -942,4 +942,21 @@ public class DomControlTests
         }, 60000));
         Assert.Equal(0, Drawn(99));
     }
+
+    // The volume-profile table's menu (its field choices) opens on a DOM with no symbol yet (it threw: the symbol's
+    // volume type was read with no symbol).
+    [Fact]
+    public void Dom_control_volume_profile_table_menu_opens_with_no_symbol()
+    {
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters(), new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        var column = Field<ScalperColumnRendererBase>(control, "volumeAnalysisTableRenderer");
+
+        var items = (IEnumerable<NativeMenuItem>)column.GetType().GetMethod("냭")!.Invoke(column, null);
+
+        Assert.NotEmpty(items!);
+    }
 }

@@ -397,6 +397,12 @@ namespace 냤
                     }
                 }
 
+                if (settings.TryGetValue(g.qf.남낢(), out updatedSettingItem))
+                {
+                    var selectedSessionId = (updatedSettingItem.Value as SelectItem)?.Value;
+                    this.InnerSessionContainer = Core.Instance.CustomSessions.FirstOrDefault(x => object.Equals(x.Id, selectedSessionId)) as ISessionsContainer;
+                }
+
                 if (settings.TryGetValue(g.qf.남낶(), out updatedSettingItem))
                 {
                     if (updatedSettingItem is SettingItemGroup group)
@@ -418,7 +424,7 @@ namespace 냤
             foreach (var valueType in VolumeProfileUtils.VolumeAnalysisResultItemFieldTypes(false, false, true, false))
                 valueTypeItem.Items.Add(new()
                 {
-                    Text = VolumeProfileUtils.GetLocalized(valueType, 낒날넎.Symbol.VolumeType),
+                    Text = VolumeProfileUtils.GetLocalized(valueType, 낒날넎?.Symbol?.VolumeType ?? default),
                     IsCheckable = true,
                     Checked = mainContentSettings.Field == valueType,
                     Action = x =>
@@ -490,8 +496,8 @@ namespace 냤
         {
             base.TickAsync();
 
-            var oldFrom = Range.From;
-            Range.Update();
+            var oldFrom = Range?.From ?? default;
+            Range?.Update();
             var rangeChanged = false;
             // This reloads only once the current time has reached the new start and the start has
             // moved by more than one minute. Small drifts from Range.Update do not restart the
@@ -560,6 +566,8 @@ namespace 냤
             // one that ends up loading nothing, clears what was drawn.
             this.ClearIntervals();
             this.Range?.Update();
+            if (this.range == null)
+                return;
 
             var currStart = this.range.From;
             // One tick is taken off the end so that back-to-back profiles never share the boundary

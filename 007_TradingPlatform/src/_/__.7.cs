@@ -816,8 +816,8 @@ namespace 냤
 			base.TickAsync();
 
 			// The start is captured before Update so a shift of the rolling range can be detected.
-			var previousFrom = Range.From;
-			Range.Update();
+			var previousFrom = Range?.From ?? default;
+			Range?.Update();
 
 			bool rangeChanged = false;
 
@@ -925,6 +925,10 @@ namespace 냤
 			// so the result of an earlier request cannot be shown.
 			DisposeVolumeAnalysisTask();
 			Range?.Update();
+			if (_range == null)
+			{
+				return;
+			}
 
 			DateTime rangeFrom = _range.From;
 			// One tick is subtracted from the end so the request does not include the boundary
@@ -1084,7 +1088,7 @@ namespace 냤
                 VolumeAnalysisField currentFieldType = type;
                 fieldTypes.Items.Add(new NativeMenuItem
                 {
-                    Text = VolumeProfileUtils.GetLocalized(currentFieldType, 낒날넎.Symbol.VolumeType),
+                    Text = VolumeProfileUtils.GetLocalized(currentFieldType, 낒날넎?.Symbol?.VolumeType ?? default),
                     IsCheckable = true,
                     Checked = FieldType == currentFieldType,
                     Action = v =>
