@@ -90,6 +90,20 @@ public class ChartTests
         Assert.Equal([100, 100.5, 101], trades.Skip(1).Take(3).Select(q => q.Last.Price));
     }
 
+    // A bar of 3 ticks of 0.1 counts 3 steps although 0.3 / 0.1 is just under 3 in floating point: the walk reaches High.
+    [Fact]
+    public void Every_price_builders_reach_the_high_with_a_decimal_tick()
+    {
+        var symbol = new MessageSymbol("S4") { VariableTickList = [new VariableTick(0.1)], MinLot = 1, MaxLot = 100, LotStep = 1 };
+        var bar = new HistoryItemBar { TicksLeft = new DateTime(2026, 1, 5, 10, 0, 0, DateTimeKind.Utc).Ticks, Open = 100, High = 100.3, Low = 100, Close = 100.3, Volume = 60 };
+
+        var dom = Build(Builder("QuotesBuilders.EveryPriceDomQuotesBuilder", symbol, false, 0.0, 1, EveryPriceInsideBarDirection.Up, 1), "Build", bar);
+        var trades = Build(Builder("SimulationEnvironmentControls.Models.History.EveryPriceBarQuotesConverter", symbol, EveryPriceInsideBarDirection.Up, 1), "GetQuotes", bar);
+
+        Assert.Equal([100, 100.1, 100.2, 100.3], dom.Skip(1).SkipLast(1).Select(q => Math.Round(q.Dom.Asks[0].Price, 6)));
+        Assert.Equal([100, 100.1, 100.2, 100.3], trades.Skip(1).SkipLast(1).Select(q => Math.Round(q.Last.Price, 6)));
+    }
+
     // The bid/ask bars' book snapshot is timed at the bid bar, so the replay plays it in its place.
     [Fact]
     public void Bid_ask_bars_book_snapshot_is_timed_at_the_bar()

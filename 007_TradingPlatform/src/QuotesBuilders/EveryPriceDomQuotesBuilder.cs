@@ -39,7 +39,7 @@ namespace QuotesBuilders
                         : EmulatorBasedHelper.EveryPriceInsideBarDirection.Down
                     : _priceDirection;
             var tickSize = Symbol.VariableTickList.First().TickSize;
-            var priceLevels = (int)((historyItemBar.High - historyItemBar.Low) / tickSize / _ticksPerInterval) + 1;
+            var priceLevels = (int)(Math.Round((historyItemBar.High - historyItemBar.Low) / tickSize) / _ticksPerInterval) + 1;
             // Unlike the other DOM builders there is no fallback to Ticks, so a NaN bar volume
             // reaches NormalizeVolume as NaN and becomes MaxLot.
             var portionOfVolume = NormalizeVolume(historyItemBar.Volume / (priceLevels + 2));

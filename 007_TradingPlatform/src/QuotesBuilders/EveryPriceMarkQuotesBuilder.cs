@@ -39,7 +39,7 @@ namespace QuotesBuilders
             // Example: High 101, Low 100, tick 0.25, interval 2 gives (1 / 0.25 / 2) + 1 = 3
             // levels. The cast truncates, and the +1 keeps at least one level for a bar where High
             // equals Low.
-            var priceLevels = (int)((historyItemBar.High - historyItemBar.Low) / tickSize / _ticksPerInterval) + 1;
+            var priceLevels = (int)(Math.Round((historyItemBar.High - historyItemBar.Low) / tickSize) / _ticksPerInterval) + 1;
             // Volume is shared between the levels plus the open and close marks, so all marks
             // together sum to the bar volume. With 3 levels and volume 50, each mark gets 10.
             var portionOfVolume = historyItemBar.Volume / (priceLevels + 2);

@@ -68,10 +68,10 @@ namespace 냣
             double minimalPriceStep = this.낒낭냛.VariableTickList.First().TickSize;
 
             // calculate needed quotes count to reach bars high and low
-            int firstBarQuotesCount = (int)((firstBar.High - firstBar.Low) / minimalPriceStep / this.quotesCountFactor) + 1;
+            int firstBarQuotesCount = (int)(Math.Round((firstBar.High - firstBar.Low) / minimalPriceStep) / this.quotesCountFactor) + 1;
             // Example: High minus Low is 2.5, the tick is 0.25 and the factor is 2. Then 2.5 /
             // 0.25 = 10, 10 / 2 = 5, plus 1 gives 6 quotes.
-            int secondBarQuotesCount = (int)((secondBar.High - secondBar.Low) / minimalPriceStep / this.quotesCountFactor) + 1;
+            int secondBarQuotesCount = (int)(Math.Round((secondBar.High - secondBar.Low) / minimalPriceStep) / this.quotesCountFactor) + 1;
 
             // max quotes count
             int quotesCount = Math.Max(firstBarQuotesCount, secondBarQuotesCount);

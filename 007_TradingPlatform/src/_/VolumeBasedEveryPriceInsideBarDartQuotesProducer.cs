@@ -2,6 +2,7 @@ namespace 냣
 {
     using EmulatorBasedHelper;
 
+    using System;
     using System.Collections.Generic;
     using System.Linq;
 
@@ -55,7 +56,7 @@ namespace 냣
             double minimalPriceStep = this.낒낭냛.VariableTickList.First().TickSize;
 
             // calculate needed quotes count to reach bar high and low
-            int quotesCount = (int)((bar.High - bar.Low) / minimalPriceStep / this.quotesCountFactor) + 1;
+            int quotesCount = (int)(Math.Round((bar.High - bar.Low) / minimalPriceStep) / this.quotesCountFactor) + 1;
 
             // calculate quotes sizes
             double quotesSize = this.낿(bar.Volume / (quotesCount + 2));

@@ -36,7 +36,7 @@ namespace SimulationEnvironmentControls.Models.History
             var step = symbol.VariableTickList.First().TickSize;
             // The count includes both ends: with high 10.5, low 10.0, tick 0.25 and step 1 this
             // gives 2 + 1 = 3 prices.
-            var simulatedCount = (int)((barItem.High - barItem.Low) / step / tickSizeStep) + 1;
+            var simulatedCount = (int)(Math.Round((barItem.High - barItem.Low) / step) / tickSizeStep) + 1;
             // Volume is split evenly across the inner prices plus the open and close quotes, e.g.
             // 100 over 3 + 2 gives 20 each.
             var volume = barItem.Volume / (simulatedCount + 2);

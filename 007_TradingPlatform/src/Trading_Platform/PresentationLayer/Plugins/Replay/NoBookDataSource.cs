@@ -152,7 +152,7 @@ internal sealed class ReplayDataSourceBarEveryTick : ReplayDataSource
         var tickSize = Symbol.VariableTickList.First().TickSize;
         // This counts the inner prices, and tickDistribution must be positive. For example, High
         // 101, Low 100, a tick size of 0.25 and a tickDistribution of 1 give 4 / 1 + 1 = 5.
-        var pricesInBar = (int)((bar.High - bar.Low) / tickSize / tickDistribution) + 1;
+        var pricesInBar = (int)(Math.Round((bar.High - bar.Low) / tickSize) / tickDistribution) + 1;
         // The divisor adds 2 to cover the open and close quotes, so the volume is spread over
         // every emitted quote. With a volume of 70 and 5 inner prices, each quote gets 70 / 7 =
         // 10.

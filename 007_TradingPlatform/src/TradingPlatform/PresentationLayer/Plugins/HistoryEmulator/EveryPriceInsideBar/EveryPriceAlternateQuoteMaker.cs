@@ -44,7 +44,7 @@ internal sealed class EveryPriceAlternateQuoteMaker : QuoteMaker
 		double tickSize = base.MessageSymbol.VariableTickList.First().TickSize;
 		// Step count is the range in ticks divided by divider, plus one so a zero-range bar still
 		// gets a step. Example: range 1.0, tick 0.25, divider 1 gives 4 + 1 = 5.
-		int num = (int)((item.High - item.Low) / tickSize / (double)divider) + 1;
+		int num = (int)(Math.Round((item.High - item.Low) / tickSize) / (double)divider) + 1;
 		// The extra two shares are for the open and close quotes. Example: volume 70 with 5 steps
 		// gives 70 / 7 = 10 per quote.
 		double size = RoundSize(item.Volume / (double)(num + 2));

@@ -47,7 +47,7 @@ internal sealed class EveryPriceQuoteMaker : QuoteMaker
 		// equal to Low still yields a step. Example: range 2.0, tick 0.25, divider 2 gives 8 / 2 =
 		// 4, plus one is 5. A divider of zero makes the division infinite or undefined before the
 		// cast.
-		int num = (int)((item.High - item.Low) / tickSize / (double)divider) + 1;
+		int num = (int)(Math.Round((item.High - item.Low) / tickSize) / (double)divider) + 1;
 		// The two extra shares belong to the open and close quotes, so every quote carries the
 		// same size. Example: volume 700 with 5 steps gives 700 / 7 = 100 each.
 		double size = RoundSize(item.Volume / (double)(num + 2));
