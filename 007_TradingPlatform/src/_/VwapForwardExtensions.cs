@@ -136,6 +136,14 @@ namespace 너 {
                         }
                     }
 
+                    if (tok.IsCancellationRequested) {
+                        foreach (var i in lck.Values) {
+                            i.Dispose();
+                        }
+
+                        return;
+                    }
+
                     var trash = this.Areas;
                     var newAreas = this.rangeIndexes;
 
