@@ -558,7 +558,7 @@ partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         param.DrawPointers.Add(new DrawPricePointer(DrawPricePointerTypeEnum.VisualTrading,
             priceScaleMarkerPrice,
             style.PriceScaleMarkerBrush, style.PriceScaleMarkerFontBrush,
-            tradingObject.Symbol.FormatPrice(priceScaleMarkerPrice)));
+            tradingObject.Symbol.FormatPrice(slTpPrice)));
     }
 
 
