@@ -124,6 +124,33 @@ public class ChartTwinsTests : IDisposable
         Assert.Equal(VolumeAnalysisCalculationState.Finished, chart.MainCashItemSeries.CashItem.historicalData.VolumeAnalysisCalculationProgress?.State);
     });
 
+    // A bar that closes before its volume analysis is in leaves no POC line, and the new bars after it still update the
+    // lines (the new bar's update threw: it read the missing profile, then a field's list emptied by the bars skipped).
+    [Fact]
+    public void Cluster_chart_poc_lines_update_on_new_bars_without_volume_analysis() => ChartPanelClassTests.Branded(() =>
+    {
+        var chart = OpenChart("PE2");
+        var history = chart.MainCashItemSeries.CashItem.historicalData;
+        chart.VolumeAnalysisRenderersSet.ClusterVisible = true;
+        for (int i = 0; i < 1200 && history.VolumeAnalysisCalculationProgress?.State != VolumeAnalysisCalculationState.Finished; i++)
+            Thread.Sleep(50);
+        history[2, SeekOriginHistory.End].VolumeAnalysisData = Levels(100, 101);
+        var renderer = chart.VolumeAnalysisRenderersSet.ClusterChartRenderer;
+        var settings = renderer.Settings;
+        Find(settings, "ExtendPOCUntilIntersection").Value = true;
+        renderer.Settings = settings;
+        var manager = Get(renderer, "extensionsLinesManager");
+        for (int i = 0; i < 1200 && !((System.Collections.IEnumerable)Get(manager, "ExtensionsLinesInfo")).Cast<object>().Any(); i++)
+            Thread.Sleep(50);
+        history[1, SeekOriginHistory.End].VolumeAnalysisData = null;
+
+        var update = manager.GetType().GetMethod("Update")!;
+        for (int i = 0; i < 4; i++)
+            update.Invoke(manager, [history, ClusterChartDataSourceUpdateReason.ItemCreated]);
+
+        Assert.True((bool)Get(manager, "IsUpdated"));
+    });
+
     private static object Vwap(string method, params object[] args) =>
         typeof(VwapChartTests).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, args)!;
 

@@ -26,7 +26,7 @@ namespace 난
         /// <summary>
         /// Returns a copy, so callers can enumerate while Update rebuilds the list under the lock.
         /// </summary>
-        public IEnumerable<PocExtensionLineInfo> ExtensionsLinesInfo { get => extensionLines.ToArray(); }
+        public IEnumerable<PocExtensionLineInfo> ExtensionsLinesInfo { get { lock (syncRoot) { return extensionLines.ToArray(); } } }
 
         public PocExtensionCalculator(params 난낡[] extensionsSettings)
         {
@@ -100,8 +100,8 @@ namespace 난
 
             int maxCount = activeSettings.Max(b => b.NumberOfLastBars);
 
-            // With fewer bars loaded than the largest count, no lines are built.
-            if (maxCount <= 0 || historicalData.Count < maxCount)
+            // Unless more bars are loaded than the largest count, no lines are built.
+            if (maxCount <= 0 || historicalData.Count <= maxCount)
             {
                 IsUpdated = true;
                 return;
@@ -183,7 +183,11 @@ namespace 난
 
             foreach (var item in linesByField.Values)
             {
-                item.RemoveLast();
+                // A bar skipped for want of a profile left no line, so a list can be empty.
+                if (item.Count > 0)
+                {
+                    item.RemoveLast();
+                }
             }
 
             if (barRanges.Count > 0)
@@ -214,9 +218,18 @@ namespace 난
                     linesByField[setting.Field] = list = new LinkedList<PocExtensionLineInfo>();
                 }
 
+                if (va == null)
+                {
+                    continue;
+                }
+
                 var profile = 난낲.낿(va, setting.Field, true, double.MaxValue, double.MinValue, false, double.NaN);
-                // Unlike Rebuild, this does not skip a null volume-analysis result or an empty
-                // profile.
+                // Like Rebuild, this skips a null volume-analysis result or an empty profile.
+                if (profile.DataItems.Count <= 0)
+                {
+                    continue;
+                }
+
                 var poc = profile.DataItems[profile.MaxItemIndex];
                 var isValid = IsValidPoc(setting, poc.Item);
 
