@@ -296,7 +296,7 @@ namespace 냤
 					{
 						var sell = volumeProfileItem.GetValue(VolumeAnalysisField.SellVolume);
 						var buy = volumeProfileItem.GetValue(VolumeAnalysisField.BuyVolume);
-						var buyWidth = (int)Math.Floor(buy * width / value);
+						var buyWidth = buy + sell > 0 ? (int)Math.Floor(buy * width / (buy + sell)) : 0;
 						// The sell part passes a negated volume, so the sign-based colour choice
 						// picks the sell colours.
 						var buyBrush = GetBrushes(cellMode, buy, isPOC, useVAColors).BackgroundBrush;
