@@ -470,7 +470,7 @@ namespace 냣
             if (e.Chart is Chart { MouseTradingEnabled: true })
                 return false;
 
-            if (e.Button != NativeMouseButtons.Right && e.Button != NativeMouseButtons.Middle) return base.ProcessMouseMove(e);
+            if (e.Button != NativeMouseButtons.Right && e.Button != NativeMouseButtons.Middle) return base.ProcessMouseDown(e);
 
             isMeasuring = true;
             MouseDownPosition = e.Location;
