@@ -312,7 +312,7 @@ internal class ScalperTakeProfitTool : 냤냃
 			return;
 		}
 		// Set before confirmation so the tool stays locked while the removal is pending; it is
-		// released only when the modify request reports failure.
+		// released when the removal is declined or the modify request reports failure.
 		PendingModify = true;
 		if (ParentOrder != null)
 		{
@@ -336,6 +336,10 @@ internal class ScalperTakeProfitTool : 냤냃
 							PendingModify = false;
 						}
 					});
+				}
+				else
+				{
+					PendingModify = false;
 				}
 			}, g.qf.낤냎());
 		}

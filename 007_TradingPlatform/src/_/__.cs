@@ -361,6 +361,7 @@ internal class 냤냨 : 냤냃
 			{
 				if( result != MessageBoxResult.Yes )
 				{
+					PendingModify = false;
 					return;
 				}
 				// The order is sent off the UI thread. PendingModify is cleared once the result
