@@ -225,9 +225,32 @@ internal sealed class HedgedBinding : Binding
 
 	internal override void AddSwap(string positionId, double swap)
 	{
-		// UnrealizedPl is null until UpdatePnL runs at least once for this position.
+		// UnrealizedPl is null until UpdatePnL runs, so a zero PnL is made here to hold the swap.
 		if (_positions.TryGetValue(positionId, out var value))
 		{
+			value.UnrealizedPl ??= new PnL
+			{
+				GrossPnL = new PnLItem
+				{
+					Value = 0.0,
+					AssetID = _symbol.QuotingCurrencyAssetID
+				},
+				NetPnL = new PnLItem
+				{
+					Value = 0.0,
+					AssetID = _symbol.QuotingCurrencyAssetID
+				},
+				Fee = new PnLItem
+				{
+					Value = 0.0,
+					AssetID = _symbol.QuotingCurrencyAssetID
+				},
+				Swaps = new PnLItem
+				{
+					Value = 0.0,
+					AssetID = _symbol.QuotingCurrencyAssetID
+				}
+			};
 			value.UnrealizedPl.Swaps.Value += swap;
 		}
 	}
