@@ -30,7 +30,7 @@ public sealed class Emulator : IDisposable
     public Account Account => this.Connection.BusinessObjects.GetAccount(AccountId);
     public Symbol Symbol => this.Connection.BusinessObjects.GetSymbol(SymbolId);
 
-    public Emulator(FeeCalculationSettings fee = null)
+    public Emulator(FeeCalculationSettings fee = null, Action<SnapshotData> adjust = null)
     {
         lock (InitLock)
         {
@@ -53,6 +53,7 @@ public sealed class Emulator : IDisposable
                 }
             }
         };
+        adjust?.Invoke(snapshot);
 
         var info = ReplayTestVendor.GetVendorMetaData().GetDefaultConnections()[0];
         info.Name = $"{ReplayTestVendor.VENDOR_NAME} {Guid.NewGuid():N}";

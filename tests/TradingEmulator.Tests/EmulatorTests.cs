@@ -1,5 +1,6 @@
 using EmulatorBasedHelper;
 using TradingPlatform.BusinessLayer;
+using TradingPlatform.BusinessLayer.Integration;
 
 namespace TradingEmulator.Tests;
 
@@ -184,5 +185,31 @@ public sealed class EmulatorTests
         Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Orders.Length == 0, "the group to end");
         var position = emulator.Connection.BusinessObjects.Positions.Single();
         Assert.Equal((Side.Buy, 1d, 99d), (position.Side, position.Quantity, position.OpenPrice));
+    }
+
+    [Fact]
+    public void CryptoAccount_AMarketSellAboveItsProductBalance_IsRefused()
+    {
+        using var emulator = new Emulator(adjust: snapshot =>
+        {
+            snapshot.AssetsMessages.Add(new MessageAsset { Id = "BTC", Name = "BTC", MinimumChange = 0.0001 });
+            snapshot.SymbolMessages[0].ProductAssetId = "BTC";
+            snapshot.CryptoAccounts = new() { new MessageCryptoAccount { AccountId = "C-1", AccountName = "C-1", AssetId = "USD" } };
+            snapshot.AssetBalances = new()
+            {
+                new MessageCryptoAssetBalances { AccountId = "C-1", AssetId = "BTC", TotalBalance = 5, AvailableBalance = 5 },
+                new MessageCryptoAssetBalances { AccountId = "C-1", AssetId = "USD", TotalBalance = 100000, AvailableBalance = 100000 }
+            };
+        });
+
+        // One lot is 10 BTC, twice the 5 the account holds.
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = emulator.Symbol, Account = emulator.Connection.BusinessObjects.GetAccount("C-1"), Side = Side.Sell, OrderTypeId = Emulator.Market, Quantity = 1, TimeInForce = TimeInForce.GTC
+        });
+        Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+        emulator.Book(asks: new[] { (100d, 5d) }, bids: new[] { (99d, 5d) });
+
+        Assert.Empty(Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = Emulator.Start, To = Emulator.Start.AddHours(1) }, emulator.Connection.Id));
     }
 }

@@ -138,7 +138,7 @@ internal sealed class CryptoAccountInfoCalculator : AccountInfoCalculatorBase
 		double num = oom.Side switch
 		{
 			Side.Buy => GetRequiredQuoteAmount(messageSymbol, oom, price), 
-			Side.Sell => GetRequiredProductAmount(messageSymbol, oom), 
+			Side.Sell => (oom.TotalQuantity - oom.FilledQuantity) * GetQuantityMultiplier(messageSymbol), 
 			_ => 0.0, 
 		};
 		return messageCryptoAssetBalances.AvailableBalance >= num;
