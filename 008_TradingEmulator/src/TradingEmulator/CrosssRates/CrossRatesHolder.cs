@@ -76,23 +76,29 @@ namespace TradingEmulator.CrosssRates
 
             // The key is the two codes joined with no separator, so a later quote for the same
             // ordered pair overwrites the earlier one.
-            this.crossRatesDictionary[cur1 + cur2] = new CrossRates
+            lock (this.crossRatesDictionary)
             {
-                Cur1 = cur1,
-                Cur2 = cur2,
-                Value = price
-            };
+                this.crossRatesDictionary[cur1 + cur2] = new CrossRates
+                {
+                    Cur1 = cur1,
+                    Cur2 = cur2,
+                    Value = price
+                };
+            }
         }
 
         internal void Update()
         {
-            // The size is read before the lock, so a currency added after this line has an index
-            // past the matrix bounds.
-            var currenciesCount = this.currencyToIndex.Count;
-            var matrix = new double[currenciesCount, currenciesCount];
-            var transitKnown = new bool[currenciesCount, currenciesCount];
+            // The size is read under the same lock as the quotes, so every quoted currency has an
+            // index within the matrix bounds.
+            int currenciesCount;
+            double[,] matrix;
+            bool[,] transitKnown;
             lock (this.crossRatesDictionary)
             {
+                currenciesCount = this.currencyToIndex.Count;
+                matrix = new double[currenciesCount, currenciesCount];
+                transitKnown = new bool[currenciesCount, currenciesCount];
                 foreach (var item in this.crossRatesDictionary.Values)
                 {
                     // Non-positive quotes are skipped and that pair is left to be derived. The NaN
