@@ -212,4 +212,28 @@ public sealed class EmulatorTests
 
         Assert.Empty(Core.Instance.GetTrades(new TradesHistoryRequestParameters { From = Emulator.Start, To = Emulator.Start.AddHours(1) }, emulator.Connection.Id));
     }
+
+    [Fact]
+    public void StopOut_WithASecondSymbolHoldingNoPosition_ClosesThePosition_AndTheEmulatorRunsOn()
+    {
+        using var emulator = new Emulator(adjust: snapshot => snapshot.SymbolMessages.Add(new MessageSymbol("NQ")
+        {
+            Name = "NQ", SymbolType = SymbolType.Futures, QuotingCurrencyAssetID = "USD", ProductAssetId = "USD",
+            LotSize = 10, QuotingType = SymbolQuotingType.LotSize, NettingType = NettingType.OnePosition, VariableTickList = new List<VariableTick> { new(0.25) }
+        }));
+
+        // An order on the second symbol gives the account a position keeper there, with no position.
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = emulator.Connection.BusinessObjects.GetSymbol("NQ"), Account = emulator.Account, Side = Side.Buy, OrderTypeId = Emulator.Limit, Quantity = 1, Price = 1, TimeInForce = TimeInForce.GTC
+        });
+        emulator.Place(Side.Buy, Emulator.Market, 20);
+        emulator.Book(asks: new[] { (100d, 50d) }, bids: new[] { (99d, 50d) });
+        Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Positions.Length == 1, "the position");
+
+        // A fall to 40 loses 20 * 10 * 60 = 12000, more than the 10000 balance.
+        emulator.Book(asks: new[] { (41d, 50d) }, bids: new[] { (40d, 50d) });
+        emulator.Book(asks: new[] { (41d, 50d) }, bids: new[] { (40d, 50d) });
+        Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Positions.Length == 0, "the stop-out");
+    }
 }

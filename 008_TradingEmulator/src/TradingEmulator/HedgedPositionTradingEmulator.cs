@@ -236,13 +236,13 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		PnL previousPnl = CreateTotalPnl();
 		if (positionId == buyPositionId)
 		{
-			// Both legs share one accumulator path, so a swap for a leg with no unrealized result
-			// yet dereferences null here.
-			buyLeg.UnrealizedPl.Swaps.Value += swap;
+			// Both legs share one accumulator path; a leg with no unrealized result yet starts one
+			// that holds only the swap.
+			AddSwap(buyLeg, swap);
 		}
 		if (positionId == sellPositionId)
 		{
-			sellLeg.UnrealizedPl.Swaps.Value += swap;
+			AddSwap(sellLeg, swap);
 		}
 		낿(냼낞, previousPnl, CreateTotalPnl());
 	}
@@ -252,21 +252,43 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		return null;
 	}
 
+	private void AddSwap(HedgeLeg leg, double swap)
+	{
+		if (leg.UnrealizedPl == null)
+		{
+			leg.UnrealizedPl = new PnL
+			{
+				GrossPnL = new PnLItem { Value = 0.0, AssetID = 냼넍.QuotingCurrencyAssetID },
+				NetPnL = new PnLItem { Value = 0.0, AssetID = 냼넍.QuotingCurrencyAssetID },
+				Fee = new PnLItem { Value = 0.0, AssetID = 냼넍.QuotingCurrencyAssetID },
+				Swaps = new PnLItem { Value = swap, AssetID = 냼넍.QuotingCurrencyAssetID }
+			};
+			return;
+		}
+		leg.UnrealizedPl.Swaps.Value += swap;
+	}
+
 	internal override void 낿()
 	{
-		// Both legs are closed and reset unconditionally, so each must hold a position when this
-		// runs.
-		base.낿(new MessageClosePosition
+		// Both legs are reset unconditionally; a close message is sent only for a leg that holds a
+		// position.
+		if (buyLeg.Position != null)
 		{
-			PositionId = buyLeg.Position.PositionId
-		});
+			base.낿(new MessageClosePosition
+			{
+				PositionId = buyLeg.Position.PositionId
+			});
+		}
 		buyLeg.Position = null;
 		buyLeg.UnrealizedPl = null;
 		buyLeg.OpenTrades.Clear();
-		base.낿(new MessageClosePosition
+		if (sellLeg.Position != null)
 		{
-			PositionId = sellLeg.Position.PositionId
-		});
+			base.낿(new MessageClosePosition
+			{
+				PositionId = sellLeg.Position.PositionId
+			});
+		}
 		sellLeg.Position = null;
 		sellLeg.UnrealizedPl = null;
 		sellLeg.OpenTrades.Clear();

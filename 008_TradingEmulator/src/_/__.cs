@@ -295,12 +295,17 @@ internal sealed class 낒냣 : 낒낒
     /// <inheritdoc />
     internal override void 낿()
     {
-        var closePositionMessage = new MessageClosePosition
+        // A close message is sent only when a position is held; the state is reset either way.
+        if (this.state.Position != null)
         {
-            PositionId = this.state.Position!.PositionId,
-        };
+            var closePositionMessage = new MessageClosePosition
+            {
+                PositionId = this.state.Position.PositionId,
+            };
 
-        base.낿(closePositionMessage);
+            base.낿(closePositionMessage);
+        }
+
         this.state.Position = null;
         this.state.UnrealizedPl = null;
         // Clearing the lots keeps later fills from matching against a position already reported as
