@@ -352,7 +352,18 @@ namespace TradingEmulator
             }
 
             // Swaps accumulate on the last computed floating profit; it is null until
-            // UpdateUnrealizedPnL has run for this position, so an earlier swap would fail.
+            // UpdateUnrealizedPnL has run for this position, so an empty one is started here.
+            if (state.UnrealizedPl is null)
+            {
+                state.UnrealizedPl = new PnL
+                {
+                    GrossPnL = new PnLItem { Value = 0, AssetID = Symbol.QuotingCurrencyAssetID },
+                    NetPnL = new PnLItem { Value = 0, AssetID = Symbol.QuotingCurrencyAssetID },
+                    Fee = new PnLItem { Value = 0, AssetID = Symbol.QuotingCurrencyAssetID },
+                    Swaps = new PnLItem { Value = 0, AssetID = Symbol.QuotingCurrencyAssetID }
+                };
+            }
+
             state.UnrealizedPl.Swaps.Value += swap;
         }
 
