@@ -77,7 +77,7 @@ namespace TradingEmulator
         {
             EnqueueToStorage(token);
             // Drains synchronously before waiting, so the storage sees every record queued so far.
-            _storage.WaitAllMessagesProcess();
+            _storage?.WaitAllMessagesProcess();
         }       
 
         void EnqueueToStorage(CancellationToken token)
