@@ -88,20 +88,24 @@ namespace TradingEmulator
             List<MessageTrade> trades = new List<MessageTrade>();
             while (messageQueue.TryDequeue(out MessageTrade quote))
             {
-                // On cancellation the trade just dequeued is neither added nor put back.
-                if (token.IsCancellationRequested)
-                {
-                    break;
-                }
                 trades.Add(quote);
 
                 // One tick past the trade time makes the interval end exclusive, e.g. a trade at
                 // 10:00:00.0000000 gives an end of 10:00:00.0000001.
                 maxTime = quote.DateTime.AddTicks(1);
+
+                // On cancellation the batch ends with the trade just dequeued.
+                if (token.IsCancellationRequested)
+                {
+                    break;
+                }
             }
 
-            // With an empty queue maxTime stays at default(DateTime), so the saved interval ends
-            // at DateTime.MinValue and the next batch starts there.
+            // With an empty queue there is nothing to save and the last saved time stays as is.
+            if (trades.Count == 0)
+            {
+                return;
+            }
             historyStorage?.Save(new UserTradesInterval()
             {
                 Trades = trades,
