@@ -259,7 +259,7 @@ namespace TradingEmulator
 
 		public override IList<MessageOptionSerie> GetAllOptionSeries(CancellationToken token)
 		{
-			return this.dataSource.SnapshotData.OptionSeries.ToList() ?? new List<MessageOptionSerie>();
+			return this.dataSource.SnapshotData.OptionSeries?.ToList() ?? new List<MessageOptionSerie>();
 		}
 
 		public override IList<MessageSessionsContainer> GetSessions(CancellationToken token)
