@@ -167,12 +167,7 @@ public abstract class TradeServerEmulatorVendorSelfQuoteGenerator : TradeServerE
         // to it.
         Quote q1 = item.Dom.GetGeneratedQuotesLevel1();
 
-        SaveQuote1ToDb(q1);
-
-        if (subscribedLevel1Symbols.Contains(item.Dom.SymbolId))
-        {
-            PushMessage(q1);
-        }
+        SendLevel1(q1);
 
         if (subscribedLevel2Symbols.Contains(item.Dom.SymbolId))
         {
