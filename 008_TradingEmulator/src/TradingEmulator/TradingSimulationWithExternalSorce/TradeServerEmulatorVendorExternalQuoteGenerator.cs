@@ -47,9 +47,9 @@ namespace TradingEmulator.TradingSimulationWithExternalSorce
 		public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters orderRequest)
 		{
 			// Crypto accounts skip the check. For other accounts, an order is refused when the
-			// quoting currency compares as greater than the account currency.
+			// quoting currency differs from the account currency.
 			if (orderRequest.Account is not CryptoAccount 
-				&& orderRequest.Symbol.QuotingCurrency.CompareTo(orderRequest.Account.AccountCurrency) == 1)
+				&& orderRequest.Symbol.QuotingCurrency.CompareTo(orderRequest.Account.AccountCurrency) != 0)
 			{
 				return TradingOperationResult.CreateError(orderRequest.RequestId, "Account currency is currently incompatible.");
 			}
