@@ -112,9 +112,11 @@ namespace TradingEmulator.TradingSimulationWithExternalSorce
 				cachedInst.NettingType = NettingType.Position;
 				if (cachedInst.QuotingCurrencyAssetID != null)
 				{
-					// FirstOrDefault can add null when the asset or exchange is missing. Since
+					// FirstOrDefault can add null when the exchange is missing; a missing asset is skipped. Since
 					// these are sets, repeated currencies or exchanges are kept only once.
-					assets.Add(internalAssets.FirstOrDefault(l => l.Id == cachedInst.QuotingCurrencyAssetID));
+					MessageAsset quotingAsset = internalAssets.FirstOrDefault(l => l.Id == cachedInst.QuotingCurrencyAssetID);
+					if (quotingAsset != null)
+						assets.Add(quotingAsset);
 				}
 				excanges.Add(exchanges.FirstOrDefault(l => l.Id == cachedInst.ExchangeId));
 				dayBars.Add(new DayBar(cachedInst.Id, Core.Instance.TimeUtils.DateTimeUtcNow));
