@@ -236,4 +236,20 @@ public sealed class EmulatorTests
         emulator.Book(asks: new[] { (41d, 50d) }, bids: new[] { (40d, 50d) });
         Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Positions.Length == 0, "the stop-out");
     }
+
+    [Fact]
+    public void CancelledOrder_IsKeptInTheOrdersHistory()
+    {
+        using var emulator = new Emulator();
+        emulator.Book(asks: new[] { (100d, 5d) }, bids: new[] { (99d, 5d) });
+
+        var placed = emulator.Place(Side.Buy, Emulator.Limit, 1, price: 90);
+        emulator.Book(asks: new[] { (100d, 5d) }, bids: new[] { (99d, 5d) });
+        Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Orders.Length == 1, "the resting order");
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.CancelOrder(emulator.Connection.BusinessObjects.Orders.Single()).Status);
+        emulator.Book(asks: new[] { (100d, 5d) }, bids: new[] { (99d, 5d) });
+
+        var history = emulator.Connection.GetOrdersHistory(new OrdersHistoryRequestParameters { From = Emulator.Start, To = Emulator.Start.AddHours(1) });
+        Assert.Contains(history, h => h.Id == placed.OrderId && h.Status == OrderStatus.Cancelled);
+    }
 }

@@ -875,7 +875,7 @@ internal sealed class OrderMatchingEngine
         {
             Status = OrderStatus.Cancelled,
         };
-        this.NewMessage.Invoke(orderUpdated);
+        this.NewOrderHistory?.Invoke(orderUpdated);
 
         info.UpdateReservedByOrderRemove(cloneOrder, this.messageSymbol);
     }
