@@ -255,8 +255,35 @@ internal sealed class 낒냣 : 낒낒
     /// <inheritdoc />
     internal override void 낿(string _, double swap)
     {
-        // Requires an existing unrealized value; a swap before the first order book update after
-        // opening will throw.
+        // Without an open position there is nothing to carry the swap. Before the first order book
+        // update after opening, a zero unrealized value is started so the swap is kept.
+        if (this.state.Position == null)
+            return;
+
+        this.state.UnrealizedPl ??= new PnL
+        {
+            GrossPnL = new PnLItem
+            {
+                Value = 0,
+                AssetID = this.냼넍.QuotingCurrencyAssetID,
+            },
+            NetPnL = new PnLItem
+            {
+                Value = 0,
+                AssetID = this.냼넍.QuotingCurrencyAssetID,
+            },
+            Fee = new PnLItem
+            {
+                Value = 0,
+                AssetID = this.냼넍.QuotingCurrencyAssetID,
+            },
+            Swaps = new PnLItem
+            {
+                Value = 0,
+                AssetID = this.냼넍.QuotingCurrencyAssetID,
+            },
+        };
+
         var prev = new PnL
         {
             GrossPnL = new PnLItem
