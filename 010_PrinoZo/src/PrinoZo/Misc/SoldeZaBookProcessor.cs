@@ -27,6 +27,7 @@ namespace PrinoZo.Misc
         private SoldeZaBook _book;
         private readonly Queue<SoldeZaBook> _updates;
         private readonly object _updateLock;
+        private readonly object _bookLock = new object();
 
         public SoldeZaBookProcessor(ISoldeZaMarketDataApi api, string pair, Action<Message> pushAction, CancellationToken cancellation)
         {
@@ -40,7 +41,7 @@ namespace PrinoZo.Misc
 
         public void Start()
         {
-            SendSnapshot();
+            lock (_bookLock) SendSnapshot();
         }
 
         public void ProcessUpdate(SoldeZaBook update)
@@ -55,9 +56,9 @@ namespace PrinoZo.Misc
                     return;
                 }
             }
-            // Applied outside the lock, so a checksum mismatch can fetch a snapshot without
+            // Applied outside the queue lock, so a checksum mismatch can fetch a snapshot without
             // holding it.
-            ApplyMBDiff(update);
+            lock (_bookLock) ApplyMBDiff(update);
         }
 
         private void SendSnapshot()
