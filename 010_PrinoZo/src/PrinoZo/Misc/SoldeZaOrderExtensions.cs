@@ -63,8 +63,6 @@ internal static class SoldeZaOrderExtensions
     public static bool IsSupportedOrder(this SoldeZa.API.Models.Trading.SoldeZaOrder order)
     {
         if (order.Platform != SoldeZaConstant.SupportedOrderPlatform) return false;
-        // Orders without fills are treated as unsupported.
-        if (!order.Fills.Any()) return false;
         return true;
     }
 
