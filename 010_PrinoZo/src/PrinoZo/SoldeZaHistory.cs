@@ -103,7 +103,7 @@ internal class SoldeZaHistory : SoldeZaIntegration
 
         if (error != null)
             return ConnectionResult.CreateFail(error.Message, null);
-        if (marketData?.LatestPrices == null)
+        if (marketData?.LatestPrices == null || marketData.DailyInfo == null)
             return ConnectionResult.CreateFail(NoQuotesFound, null);
 
         ProcessMarketData(marketData);
@@ -192,10 +192,10 @@ internal class SoldeZaHistory : SoldeZaIntegration
                     for (var i = candlesResponse.CandleHistory.Length - 1; i >= 0; i--)
                         candles.Push(candlesResponse.CandleHistory[i]);
 
-                    // The window moves back by the time the returned candles actually cover, not
-                    // by the requested span. A short page therefore shifts the next window by
-                    // less, and the from edge is clamped so it never goes before FromTime.
-                    var footprintForOnePage = candlesResponse.CandleHistory.Length * frameSize;
+                    // The window moves back by the full requested span, so a short page does not
+                    // make the next window overlap it, and the from edge is clamped so it never
+                    // goes before FromTime.
+                    var footprintForOnePage = MinimumDataPeriodInMinutes * frameSize;
                     currentCandleFromTimestamp = Math.Max(fromTime, currentCandleFromTimestamp - footprintForOnePage);
                     currentCandleToTimestamp -= footprintForOnePage;
                     // This stops once the window's upper edge reaches FromTime. The loop condition
@@ -608,6 +608,7 @@ internal class SoldeZaHistory : SoldeZaIntegration
         try
         {
             var subscribedSymbols = subscriptionsCache.FindSubscribedSymbols(SubscribeQuoteType.Last);
+            var requests = new List<Task>();
 
             for (int i = 0; i < subscribedSymbols.Length; i++)
             {
@@ -616,9 +617,9 @@ internal class SoldeZaHistory : SoldeZaIntegration
                     return;
 
                 // One request per symbol runs on the limited scheduler, so at most half the
-                // processor count, and at least one, run at the same time. The outer loop does not
-                // wait for them.
-                Task.Factory.StartNew(
+                // processor count, and at least one, run at the same time. All of them are
+                // awaited after the loop.
+                requests.Add(Task.Factory.StartNew(
                     () =>
                     {
                         if (cancellationToken.IsCancellationRequested)
@@ -657,8 +658,10 @@ internal class SoldeZaHistory : SoldeZaIntegration
                     }, 
                     GlobalCancellation.Token, 
                     TaskCreationOptions.None, 
-                    scheduler);
+                    scheduler));
             }
+
+            Task.WaitAll(requests.ToArray());
             
         }
         catch (Exception e)
@@ -716,9 +719,9 @@ internal class SoldeZaHistory : SoldeZaIntegration
         // The whole dictionary is replaced instead of merged. The inner join keeps only pairs
         // present in both LatestPrices and DailyInfo, so a pair missing from either list
         // disappears until a later refresh. If a pair appears twice, ToDictionary throws.
-        LatestMarketData = response.LatestPrices
+        LatestMarketData = new ConcurrentDictionary<string, (SoldeZaTick LatestTick, SoldeZa24HInfo Info)>(response.LatestPrices
             .Join(response.DailyInfo, tick => tick.Pair, info => info.Pair, (tick, info) => (tick, info))
-            .ToDictionary(tuple => tuple.tick.Pair, tuple => tuple);
+            .ToDictionary(tuple => tuple.tick.Pair, tuple => tuple));
     }
 
     /// <summary>
