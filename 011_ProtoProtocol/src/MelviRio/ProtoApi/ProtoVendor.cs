@@ -1262,7 +1262,7 @@ internal class ProtoVendor : Vendor
                 var ordId = order.Id;
                 // Terminal order ids carry the account number and separator as a prefix, which is
                 // removed before parsing the server id.
-                ordId = ordId.Replace(account + Resources.Separator, Resources.Cancelled);
+                ordId = ordId.Replace(account + Resources.Separator, string.Empty);
                 if (long.TryParse(ordId, out var id))
                 {
                     orders.Add(id);
