@@ -107,6 +107,26 @@ public class MelviRioTests : IDisposable
     }
 
     [Fact]
+    public void WireClient_FirstOrderWhoseWaitIsCancelled_GivesNoIdAndAnError()
+    {
+        var client = new WSSClient(new Config { Wss = server.WsUrl, Token = server.Token }, "MelviRio test", false);
+        try
+        {
+            Assert.True(client.Connect(CancellationToken.None, out var error), error);
+            var order = new NewOrderParams { AccountId = 7001, ContractId = 55, OrderType = OrderTypeEnum.Limit, Price = 4500.25, Quantity = 2, SeqClientId = 32 };
+
+            var serverId = client.NewOrder(order, new CancellationToken(true), 1, out error);
+
+            Assert.Null(serverId);
+            Assert.False(string.IsNullOrEmpty(error));
+        }
+        finally
+        {
+            client.Disconnect();
+        }
+    }
+
+    [Fact]
     public void TradingVendor_ThroughTheCore_ListsAccountsPlacesAndCancelsAnOrder()
     {
         var connection = ConnectTradingVendor();

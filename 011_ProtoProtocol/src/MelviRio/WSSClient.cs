@@ -363,7 +363,7 @@ namespace MelviRio
             //цен ордера - то есть отчетов об ожидании) 
             //далее все равно мы опираемся на ORG серверный id ордера
 
-            return _providerListener.Response.OrderInfos.FirstOrDefault(o => o.SeqClientId == orderParams.SeqClientId)?.OrgServerId;
+            return _providerListener.Response?.OrderInfos.FirstOrDefault(o => o.SeqClientId == orderParams.SeqClientId)?.OrgServerId;
         }
         #endregion
 
