@@ -53,11 +53,14 @@ namespace CoinbaseProVendor
         }
 
         /// <summary>
-        /// Unhooks before disconnecting so no messages are pushed during teardown. This throws if
+        /// Unhooks before disconnecting so no messages are pushed during teardown. Does nothing if
         /// Connect never got past the network check.
         /// </summary>
         public override void Disconnect()
         {
+            if (CoinbaseProVendor == null)
+                return;
+
             CoinbaseProVendor.OnMessageReceived -= this.CoinbaseProVendor_OnMessageReceived;
 
             CoinbaseProVendor.Disconnect();
