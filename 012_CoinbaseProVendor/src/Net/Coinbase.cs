@@ -56,6 +56,8 @@ internal class Coinbase
         _httpClient.DefaultRequestHeaders.Add(Api.GetUserAgentH(), Api.GetUserAgent());
 
         _coinbaseWebsocket.Connect();
+        _processor.GetNewRequests -= OnSubscriptionRequestReady;
+        _processor.GetNewRequests += OnSubscriptionRequestReady;
         _processor.Start();
         // The handler is attached after Connect starts, so messages that arrive before this line
         // reach no subscriber.
@@ -79,8 +81,8 @@ internal class Coinbase
     }
 
     /// <summary>
-    /// Detaching OnSubscriptionRequestReady here means a later Connect on the same instance never
-    /// forwards subscriptions, because only the constructor attaches it.
+    /// Detaching OnSubscriptionRequestReady here stops subscriptions from being forwarded until a
+    /// later Connect on the same instance attaches it again.
     /// </summary>
     internal void DisConnect()
     {
