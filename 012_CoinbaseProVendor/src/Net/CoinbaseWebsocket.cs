@@ -53,6 +53,10 @@ namespace CoinbaseProVendor.Net
             _messageProcessor.OnReceived -= _processor_OnReceived;
             _messageProcessor.Stop();
 
+            _socket.Opened -= _websocket_OnOpen;
+            _socket.Error -= _webosocket_OnError;
+            _socket.MessageReceived -= _websocket_OnMessage;
+            _socket.Closed -= _webosocket_OnClose;
             _socket.Close();
         }
 
