@@ -123,13 +123,21 @@ class KUCOINSocketConnectionHandler
     {
         // Fixed 30 s cap on top of the caller's token; whichever fires first ends the wait.
         CancellationTokenSource timeoutSource = new CancellationTokenSource(TimeSpan.FromSeconds(30));
+        Task<bool> openAsync = this.webSocket.OpenAsync();
 
         using (CancellationTokenSource connectionWelvanix = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, timeoutSource.Token))
-        using (Task<bool> openAsync = this.webSocket.OpenAsync())
         {
-            // Wait throws OperationCanceledException on timeout or caller cancellation, so the
-            // lines below run only after OpenAsync completes.
-            openAsync.Wait(connectionWelvanix.Token);
+            // Wait throws OperationCanceledException on timeout or caller cancellation, which is
+            // reported as a failed open, so the lines below run only after OpenAsync completes.
+            try
+            {
+                openAsync.Wait(connectionWelvanix.Token);
+            }
+            catch (OperationCanceledException)
+            {
+                exceptionMessage = timeoutSource.IsCancellationRequested ? RestApi.REQUEST_TIMED_OUT : LastExceptionMessage;
+                return false;
+            }
 
             bool result = openAsync.Result;
 
@@ -171,6 +179,8 @@ class KUCOINSocketConnectionHandler
         this.webSocket.Dispose();
         this.timer.Change(Timeout.Infinite, Timeout.Infinite);
         this.timer.Dispose();
+        this.timerSending.Change(Timeout.Infinite, Timeout.Infinite);
+        this.timerSending.Dispose();
     }
 
     /// <summary>
