@@ -239,7 +239,8 @@ class KUCOINSocketConnectionsHandler
 
                     if (provider.Open(finalToken, out exceptionMessage))
                     {
-                        connectionHandlers[id] = provider;
+                        lock (this)
+                            connectionHandlers[id] = provider;
                         provider.MessageReceived += OnMessageReceived;
 
                         connectionCount = Interlocked.Increment(ref connectionCount);
@@ -267,15 +268,20 @@ class KUCOINSocketConnectionsHandler
 
     private void DeleteConnection(Guid id)
     {
-        // Ignores unknown ids, so a second delete for the same id does nothing.
-        if (!connectionHandlers.TryGetValue(id, out var handler))
-            return;
+        lock (this)
+        {
+            // Ignores unknown ids, so a second delete for the same id does nothing.
+            if (!connectionHandlers.TryGetValue(id, out var handler))
+                return;
 
-        connectionCount = Interlocked.Decrement(ref connectionCount);
+            connectionCount = Interlocked.Decrement(ref connectionCount);
 
-        connectionHandlers.Remove(id);
-        handler.Close();
-        handler.MessageReceived -= OnMessageReceived;
+            connectionHandlers.Remove(id);
+            if (primary == handler)
+                primary = null;
+            handler.Close();
+            handler.MessageReceived -= OnMessageReceived;
+        }
     }
 
     private KUCOINSocketConnectionHandler GetNextAvailableConnection()
