@@ -18,6 +18,7 @@ namespace KuCoin
         private bool isReady;
         private bool isLoading;
         private bool isFailed;
+        private int loadVersion;
         private Queue<Market.KuCoinLevel2Item> pendingUpdates;
 
         private CancellationTokenSource cancellationTokenSource;
@@ -83,6 +84,7 @@ namespace KuCoin
             this.Cancel();
             this.Reset();
             this.isLoading = true;
+            var version = ++this.loadVersion;
             var cancellationToken = this.cancellationTokenSource.Token;
             Task.Factory.StartNew(() =>
             {
@@ -98,12 +100,12 @@ namespace KuCoin
                         if (!string.IsNullOrEmpty(errorMsg))
                         {
                             this.OnLevel2Error?.Invoke(errorMsg);
-                            this.isFailed = true;
+                            this.SetFailed(version);
                         }
                         else if (link.IsCancellationRequested)
                         {
                             this.OnLevel2Error?.Invoke(Messages.Level2SnapshotTimeout() + this.symbol.SymbolId);
-                            this.isFailed = true;
+                            this.SetFailed(version);
                         }
 
                         // The merge runs under the lock so updates cannot be queued while the
@@ -111,16 +113,18 @@ namespace KuCoin
                         if (!this.isFailed)
                             lock (this.syncRoot)
                             {
+                                if (version != this.loadVersion)
+                                    return;
                                 var asks = result.Asks.ToDictionary(a => a.Price.Value, a => a);
                                 var bids = result.Bids.ToDictionary(b => b.Price.Value, b => b);
                                 while (this.pendingUpdates.Count > 0)
                                 {
                                     var nextL2Update = this.pendingUpdates.Dequeue();
-                                    // A later Cancel or reload stops the replay and marks the
-                                    // builder failed.
+                                    // A later Cancel stops the replay and marks the builder
+                                    // failed; a reload stops it and leaves the new load's state.
                                     if (cancellationToken.IsCancellationRequested)
                                     {
-                                        this.isFailed = true;
+                                        this.SetFailed(version);
                                         return;
                                     }
 
@@ -160,13 +164,17 @@ namespace KuCoin
                 }
                 catch (Exception)
                 {
-                    this.isFailed = true;
+                    this.SetFailed(version);
                 }
                 finally
                 {
                     // Runs even after success, so isLoading is false whether the load succeeded or
                     // failed.
-                    this.isLoading = false;
+                    lock (this.syncRoot)
+                    {
+                        if (version == this.loadVersion)
+                            this.isLoading = false;
+                    }
                 }
             });
         }
@@ -185,6 +193,15 @@ namespace KuCoin
             this.isFailed = false;
             this.isLoading = false;
             this.pendingUpdates.Clear();
+        }
+
+        private void SetFailed(int version)
+        {
+            lock (this.syncRoot)
+            {
+                if (version == this.loadVersion)
+                    this.isFailed = true;
+            }
         }
 
 
