@@ -47,9 +47,9 @@ namespace KuCoin.SubVendors
                      $"{Strings.Request_Param_Type}{period.GetEnumMember()}"
                 };
                 var getHistoryResp = get_response<KuCoin.KuCoinCandlesResponse>(Config.RestAPI + Strings.Get_Klines + string.Join(Strings.Delimiter_Ampersand, requestParams), token, true);
-                // Only the message from the last page is kept. An error on an earlier page is
-                // overwritten.
-                responseMessage = getHistoryResp.FormattedMessage;
+                // The first error message from any page is kept. Later pages do not overwrite it.
+                if (string.IsNullOrEmpty(responseMessage))
+                    responseMessage = getHistoryResp.FormattedMessage;
                 var candles = getHistoryResp.Data?.Candles;
                 return candles?.ToArray() ?? new KuCoinCandle[0];
             }, since, until, Config.MaxCandlesCountPerRequest, KuCoin.KuCoinPagingMode.Time, token);
