@@ -61,7 +61,7 @@ class RateLimiter
                     Task.Delay(timeLimit - passed).Wait(ct);
 
                 requestCount = 0;
-                windowStart = now;
+                windowStart = Core.Instance.TimeUtils.DateTimeUtcNow;
             }
             else if (now - windowStart > timeLimit)
             {
