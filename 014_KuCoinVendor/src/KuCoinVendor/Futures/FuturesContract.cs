@@ -134,10 +134,10 @@ namespace KuCoinVendor.Futures
 
         /// <summary>
         /// Converts the millisecond epoch value to UTC. When the field is absent this yields
-        /// default(DateTime) rather than null, so callers never see null here; for example,
+        /// null; for example,
         /// 1700000000000 becomes 2023-11-14 22:13:20 UTC.
         /// </summary>
-        public DateTime? NextFundingTime => nextFundingRateMs.HasValue ? DateTimeOffset.FromUnixTimeMilliseconds(nextFundingRateMs.Value).UtcDateTime : default(DateTime);
+        public DateTime? NextFundingTime => nextFundingRateMs.HasValue ? DateTimeOffset.FromUnixTimeMilliseconds(nextFundingRateMs.Value).UtcDateTime : (DateTime?)null;
 
         private long? fundingRateGranularity;
         /// <summary>
