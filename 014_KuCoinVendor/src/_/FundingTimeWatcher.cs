@@ -24,6 +24,8 @@ namespace 냬
 
         private int isProcessing;
 
+        private readonly object syncRoot = new object();
+
         public FundingTimeWatcher(
             Func<string, CancellationToken, 납.납냄?> provider,
             Action<냬냵, 냬냊> onFundingUpdated)
@@ -44,38 +46,44 @@ namespace 냬
                 return;
             }
 
-            if (!itemsByTime.TryGetValue(time, out HashSet<냬냵>? item))
+            lock (syncRoot)
             {
-                itemsByTime[time] = new HashSet<냬냵>();
-                itemsByTime[time].Add(subscription);
-                if (!nearestTime.HasValue || nearestTime.Value > time)
+                if (!itemsByTime.TryGetValue(time, out HashSet<냬냵>? item))
                 {
-                    nearestTime = time;
+                    itemsByTime[time] = new HashSet<냬냵>();
+                    itemsByTime[time].Add(subscription);
+                    if (!nearestTime.HasValue || nearestTime.Value > time)
+                    {
+                        nearestTime = time;
+                    }
+                    return;
                 }
-                return;
-            }
 
-            // Each symbol appears at most once per time bucket, matched by symbol id.
-            if (!item.Any(existing => existing.FundingSymbol.SymbolId == subscription.FundingSymbol.SymbolId))
-            {
-                item.Add(subscription);
+                // Each symbol appears at most once per time bucket, matched by symbol id.
+                if (!item.Any(existing => existing.FundingSymbol.SymbolId == subscription.FundingSymbol.SymbolId))
+                {
+                    item.Add(subscription);
+                }
             }
         }
 
         public void Remove(long time, string symbolId)
         {
-            if (!itemsByTime.TryGetValue(time, out HashSet<냬냵>? hashSet))
+            lock (syncRoot)
             {
-                return;
+                if (!itemsByTime.TryGetValue(time, out HashSet<냬냵>? hashSet))
+                {
+                    return;
+                }
+                hashSet.RemoveWhere(existing => existing.FundingSymbol.SymbolId == symbolId);
+                if (hashSet.Count == 0)
+                {
+                    itemsByTime.TryRemove(time, out _);
+                }
+                // The nearest time is worked out again from all buckets left; it is null when none are
+                // left.
+                nearestTime = (itemsByTime.IsEmpty ? ((long?)null) : itemsByTime.Min(pair => pair.Key));
             }
-            hashSet.RemoveWhere(existing => existing.FundingSymbol.SymbolId == symbolId);
-            if (hashSet.Count == 0)
-            {
-                itemsByTime.TryRemove(time, out _);
-            }
-            // The nearest time is worked out again from all buckets left; it is null when none are
-            // left.
-            nearestTime = (itemsByTime.IsEmpty ? ((long?)null) : itemsByTime.Min(pair => pair.Key));
         }
 
         private void OnTimerTick(object? state)
@@ -99,7 +107,11 @@ namespace 냬
                 bool flag = false;
                 // The bucket for the nearest time is taken before any retries, so every
                 // subscription in it gets one first try before any second try.
-                HashSet<냬냵> hashSet = itemsByTime[nearestTime.Value];
+                HashSet<냬냵> hashSet;
+                lock (syncRoot)
+                {
+                    hashSet = new HashSet<냬냵>(itemsByTime[nearestTime.Value]);
+                }
                 if (hashSet != null && hashSet.Count > 0)
                 {
                     foreach (냬냵 item in hashSet)
@@ -133,7 +145,10 @@ namespace 냬
                 // stays in place and its time stays nearest.
                 if (flag)
                 {
-                    Reschedule();
+                    lock (syncRoot)
+                    {
+                        Reschedule();
+                    }
                 }
 
                 Core.Instance.Loggers.Log(a.ai.냴());
