@@ -123,9 +123,9 @@ namespace 납
         internal bool IsPartialSLTP => IsSLTP && !IsCloseOrder;
 
         /// <summary>
-        /// Filled size is used when present, else filled value. If both are null, null != 0 is
-        /// true, so the order reports filled.
+        /// Filled size is used when present, else filled value. If both are null, the order
+        /// reports not filled.
         /// </summary>
-        public override bool IsFilled => (FilledSize ?? FilledValue) != 0;
+        public override bool IsFilled => (FilledSize ?? FilledValue ?? 0) != 0;
     }
 }
