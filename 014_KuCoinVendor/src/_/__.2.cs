@@ -95,9 +95,9 @@ namespace 납
                         if (!string.IsNullOrEmpty(err_text)) PushMessage(MessageDealTicket.CreateRefuseDealTicket(err_text));
                         if (hist1 == null) return new List<IHistoryItem>();
                         var result1 = new List<IHistoryItem>();
-                        // The multiplier is read even for crypto symbols, so ContractMultiplier
-                        // must be set for every symbol that reaches tick history or this throws.
-                        var quotePerContract = Math.Abs(symbol.ContractMultiplier!.Value);
+                        // The multiplier is read only for non-crypto symbols, so ContractMultiplier
+                        // must be set for every contract symbol that reaches tick history or this throws.
+                        var quotePerContract = symbol.SymbolType == SymbolType.Crypto ? default : Math.Abs(symbol.ContractMultiplier!.Value);
                         long prevTime = 0;
                         for (var i = 0; i < hist1.Length; i++)
                         {
