@@ -724,7 +724,7 @@ internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
         {
             using var before = CreateSignedClient(url, HttpMethod.Get);
 
-            return before.GetAsync(url, HttpCompletionOption.ResponseHeadersRead, token)?.Result;
+            return before.GetAsync(url, HttpCompletionOption.ResponseContentRead, token)?.Result;
         }, token);
 
     /// <param name="body">Message body.</param>
