@@ -150,7 +150,7 @@ namespace 납 {
             // callbacks have a running processor.
             this.actionProcessor.Start();
 
-            // Three subscriptions are made, but Disconnect removes only the first two.
+            // Three subscriptions are made; Disconnect removes all three.
             this.apiClient.낿(new 냬.냬냱(this.OnStreamUpdate));
             this.apiClient.낿(new 냬.냬낶(this.OnStreamUpdate));
             this.apiClient.낿(new 냬.냬낾(this.OnStreamUpdate));
@@ -162,6 +162,7 @@ namespace 납 {
             {
                 this.apiClient.낒(new 냬.냬냱(this.OnStreamUpdate));
                 this.apiClient.낒(new 냬.냬낶(this.OnStreamUpdate));
+                this.apiClient.낒(new 냬.냬낾(this.OnStreamUpdate));
             }
 
             this.refreshTimer?.Change(-1, -1);
@@ -454,17 +455,20 @@ namespace 납 {
 
             var 계정타입 = 계정자산.AccountType.Value;
 
-            if (!this.accountBalances.TryGetValue(계정타입, out var 계정종류))
-                this.accountBalances[계정타입] = 계정종류 = new 냬.냬냫(계정타입, crossRateCache);
+            lock (this.accountBalances)
+            {
+                if (!this.accountBalances.TryGetValue(계정타입, out var 계정종류))
+                    this.accountBalances[계정타입] = 계정종류 = new 냬.냬냫(계정타입, crossRateCache);
 
-            var 있었는가 = 계정종류.Balances.ContainsKey(계정자산.Currency);
+                var 있었는가 = 계정종류.Balances.ContainsKey(계정자산.Currency);
 
-            var 계정 = 계정종류.낿(계정자산);
+                var 계정 = 계정종류.낿(계정자산);
 
-            if (!있었는가 && 냾냒.TryGetValue(계정.Currency, out 냬.냬낛 자산))
-                this.PushMessage(this.CreateAsset(자산, 계정));
+                if (!있었는가 && 냾냒.TryGetValue(계정.Currency, out 냬.냬낛 자산))
+                    this.PushMessage(this.CreateAsset(자산, 계정));
 
-            this.PushMessage(this.CreateBalances(계정));
+                this.PushMessage(this.CreateBalances(계정));
+            }
         }
 
         /// <summary>
@@ -506,14 +510,17 @@ namespace 납 {
                     }
                 }
 
-                foreach (var 계정종류 in this.accountBalances.Values)
+                lock (this.accountBalances)
                 {
-                    foreach (var 계정잔액 in 계정종류.Balances.Values)
+                    foreach (var 계정종류 in this.accountBalances.Values)
                     {
-                        // Recomputed after all prices are fed so each balance uses the newest
-                        // cross rates.
-                        계정잔액.낿();
-                        this.PushMessage(this.CreateBalances(계정잔액));
+                        foreach (var 계정잔액 in 계정종류.Balances.Values)
+                        {
+                            // Recomputed after all prices are fed so each balance uses the newest
+                            // cross rates.
+                            계정잔액.낿();
+                            this.PushMessage(this.CreateBalances(계정잔액));
+                        }
                     }
                 }
 
@@ -641,10 +648,13 @@ namespace 납 {
         {
             var 계정들 = 0.0;
 
-            foreach (var 종류 in this.accountBalances.Values)
+            lock (this.accountBalances)
             {
-                foreach (var 자산 in 종류.Balances.Values)
-                    계정들 += 자산.TotalInUSD;
+                foreach (var 종류 in this.accountBalances.Values)
+                {
+                    foreach (var 자산 in 종류.Balances.Values)
+                        계정들 += 자산.TotalInUSD;
+                }
             }
 
             // Sums USD values across all account types, not only spot, despite the property name.
