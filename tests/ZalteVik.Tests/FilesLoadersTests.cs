@@ -64,6 +64,33 @@ public class FilesLoadersTests
     }
 
     [Fact]
+    public void ConcurrentLoadsOfOneDayFile_EachGetItsOwnInterval()
+    {
+        using var server = new DayFilesServer();
+        server.AddDay("trades/T3", Day1, "TimeTicks,Price,Size\n" +
+            $"{Day1.AddHours(10).Ticks},10,1\n{Day1.AddHours(11).Ticks},11,1\n{Day1.AddHours(12).Ticks},12,1\n");
+        var loader = TradesFilesLoader.Factory.CreateLoader(new QCacheClient(server.BaseUrl));
+        var tasks = (System.Collections.IDictionary)loader.GetType().BaseType!.GetField("tasksCache", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!.GetValue(loader)!;
+        Assert.Equal(3, loader.LoadTradesFromFiles("T3", new Interval<DateTime>(Day1, Day1.AddHours(23)), false, CancellationToken.None).History.Count);
+        WaitForCache("trades\\T3\\20240102");
+        Assert.True(SpinWait.SpinUntil(() => tasks.Count == 0, 60000));
+
+        // While another handle holds the local copy, a reload waits to delete it, so the first load is still running
+        // when the second one asks for the same file.
+        Task<TradingPlatform.BusinessLayer.History.Storage.HistoryInterval> later, earlier;
+        using (new FileStream(CachePath("trades\\T3\\20240102"), FileMode.Open, FileAccess.Read, FileShare.None))
+        {
+            later = Task.Run(() => loader.LoadTradesFromFiles("T3", new Interval<DateTime>(Day1.AddHours(10.5), Day1.AddHours(23)), true, CancellationToken.None));
+            Assert.True(SpinWait.SpinUntil(() => tasks.Count == 1, 10000));
+            earlier = Task.Run(() => loader.LoadTradesFromFiles("T3", new Interval<DateTime>(Day1, Day1.AddHours(10.5)), true, CancellationToken.None));
+            SpinWait.SpinUntil(() => tasks.Count == 2, 2000);
+        }
+
+        Assert.Equal(new[] { 11d, 12d }, later.Result.History.Cast<HistoryItemLast>().Select(i => i.Price));
+        Assert.Equal(new[] { 10d }, earlier.Result.History.Cast<HistoryItemLast>().Select(i => i.Price));
+    }
+
+    [Fact]
     public void VolumeAnalysisLevelsAreLoadedByBlocks()
     {
         using var server = new DayFilesServer();

@@ -90,17 +90,18 @@ namespace ZalteVik.Misc
             string endpoint, QCacheNodeInfo fileInfo, Interval<DateTime> interval, bool forceReload, CancellationToken cancellation)
         {
             var filePath = endpoint + "\\" + fileInfo.Name;
+            var taskKey = filePath + "|" + interval.From.Ticks + "|" + interval.To.Ticks + "|" + forceReload;
             Task<IEnumerable<TData>> resultantTask;
 
             lock (this.tasksLocker)
             {
-                // The first caller's interval and forceReload win; later callers on the same path
-                // get rows filtered by that first interval.
-                if (!this.tasksCache.TryGetValue(filePath, out resultantTask))
+                // Only callers with the same path, interval and forceReload share a task; each caller
+                // waits on it with its own cancellation token.
+                if (!this.tasksCache.TryGetValue(taskKey, out resultantTask))
                     this.tasksCache.Add(
-                        filePath, 
+                        taskKey, 
                         resultantTask = Task.Run(
-                            () => this.ProcessFileAction(filePath, fileInfo, interval, forceReload, cancellation), cancellation));
+                            () => this.ProcessFileAction(filePath, fileInfo, interval, forceReload, CancellationToken.None)));
             }
 
             // Removal runs after completion, including fault or cancellation, so failures are not
@@ -110,10 +111,11 @@ namespace ZalteVik.Misc
                     {
                         lock (this.tasksLocker)
                         {
-                            this.tasksCache.Remove(filePath);
+                            this.tasksCache.Remove(taskKey);
                         }
                     });
 
+            Task.WaitAny(new Task[] { resultantTask }, cancellation);
             return resultantTask.GetResultWithoutContextCapturing();
         }
 
