@@ -110,14 +110,15 @@ namespace 낒
 			// The key is both the server path and the local cache path, so it must stay the same
 			// for one piece across calls.
 			string key = historyKey + StringTable.낦() + node.Name;
+			string pendingKey = key + "|" + range.From.Ticks + "|" + range.To.Ticks + "|" + again;
 			Task<IEnumerable<T>> task;
-			// Concurrent callers asking for the same piece share one task, so it is downloaded
-			// once.
+			// Concurrent callers asking for the same piece with the same range and refresh flag
+			// share one task, so it is downloaded once.
 			lock (_pendingLock)
 			{
-				if (!_pendingLoads.TryGetValue(key, out task))
+				if (!_pendingLoads.TryGetValue(pendingKey, out task))
 				{
-					_pendingLoads.Add(key, task = Task.Run(() => DownloadNode(key, node, range, again, cancellationToken), cancellationToken));
+					_pendingLoads.Add(pendingKey, task = Task.Run(() => DownloadNode(key, node, range, again, CancellationToken.None)));
 				}
 			}
 			// The entry is removed as soon as the task ends, even if it failed, so a later request
@@ -126,9 +127,10 @@ namespace 낒
 			{
 				lock (_pendingLock)
 				{
-					_pendingLoads.Remove(key);
+					_pendingLoads.Remove(pendingKey);
 				}
 			});
+			Task.WaitAny(new Task[] { task }, cancellationToken);
 			return task.GetResultWithoutContextCapturing();
 		}
 
