@@ -499,8 +499,8 @@ namespace TaiPanVendor
                     periodTypeMultiplier = 7 * 24 * 60;
                     break;
                 case BasePeriod.Year:
-                    // Year uses a factor of 7 * 365 * 24 * 60 = 3679200 minutes per year.
-                    periodTypeMultiplier = 7 * 365 * 24 * 60;
+                    // Year uses a factor of 365 * 24 * 60 = 525600 minutes per year.
+                    periodTypeMultiplier = 365 * 24 * 60;
                     break;
                 default:
                     throw new ArgumentException($"Period '{aggregation.GetPeriod.ToString()}' is not supported");
