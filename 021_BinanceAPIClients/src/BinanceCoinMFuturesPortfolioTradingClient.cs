@@ -50,35 +50,35 @@ public class BinanceCoinMFuturesPortfolioTradingClient : BinanceClient, IBinance
     /// Builds the account information from two requests, the account call and a separate balances
     /// call, both counted against the limiter.
     /// </summary>
-    public Task<BinanceResponse<BinanceAccountInformation>> GetAccountInformationAsync(BinanceRequestPriority priority, CancellationToken cancellation)
+    public async Task<BinanceResponse<BinanceAccountInformation>> GetAccountInformationAsync(BinanceRequestPriority priority, CancellationToken cancellation)
     {
         var metadata = new BinanceApiCallMetadata(BinanceApiLimitsKey.PortfolioMargin, priority);
 
         var balanceTask = Limiter.ApiCall(() => PortfolioApi.GetBalancesAsync(new(), cancellation), metadata, cancellation);
         var accountInfoTask = Limiter.ApiCall(() => PortfolioApi.GetAccountInformationAsync(new(), cancellation), metadata, cancellation);
 
-        // Both calls run at the same time, and this blocks the calling thread until both are done.
-        // Cancellation throws here instead of coming back as a response error.
-        Task.WaitAll([balanceTask, accountInfoTask], cancellation);
+        // Both calls run at the same time, and this waits for both without blocking the calling
+        // thread. Cancellation ends the returned task instead of coming back as a response error.
+        await Task.WhenAll(balanceTask, accountInfoTask).WaitAsync(cancellation);
         var balanceResponse = balanceTask.Result;
         // A balance error takes priority and is returned on its own, even when the account call
         // succeeded.
         if (balanceResponse.Error is not null)
         {
-            return Task.FromResult<BinanceResponse<BinanceAccountInformation>>(new()
+            return new()
             {
                 Error = balanceResponse.Error
-            });
+            };
         }
         var response = accountInfoTask.Result;
         if (response.Error is not null || response.Content is null)
-            return accountInfoTask;
-        // The balances are written onto the account response object, so the task returned below
-        // carries the merged result. A balance response with no error and no content leaves the
+            return response;
+        // The balances are written onto the account response object, so the response returned
+        // below carries the merged result. A balance response with no error and no content leaves the
         // account balances as they were.
         if (balanceResponse.Content is not null)
             response.Content.Balances = balanceResponse.Content;
-        return accountInfoTask;
+        return response;
     }
 
     public Task<BinanceResponse<BinanceUserRebatesInfo>> GetUserRebatesInfoAsync(string brokerId, BinanceRequestPriority priority, CancellationToken cancellation)
@@ -95,7 +95,7 @@ public class BinanceCoinMFuturesPortfolioTradingClient : BinanceClient, IBinance
     /// <summary>
     /// A null symbol and a null isIsolated are passed through unchanged to both endpoints.
     /// </summary>
-    public Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(string? symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
+    public async Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(string? symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
     {
         var metadata = new BinanceApiCallMetadata(BinanceApiLimitsKey.PortfolioMargin, priority);
 
@@ -112,11 +112,11 @@ public class BinanceCoinMFuturesPortfolioTradingClient : BinanceClient, IBinance
 
         // The open regular and conditional orders are fetched together and merged into one array.
         // How errors from the two responses are combined depends on Combine.
-        Task.WaitAll([openOrdersTask, openConditionalOrdersTask], cancellation);
-        return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(openOrdersTask.Result, openConditionalOrdersTask.Result));
+        await Task.WhenAll(openOrdersTask, openConditionalOrdersTask).WaitAsync(cancellation);
+        return BinanceResponse<BinanceOrder[]>.Combine(await openOrdersTask, await openConditionalOrdersTask);
     }
 
-    public Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
+    public async Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
     {
         var metadata = new BinanceApiCallMetadata(BinanceApiLimitsKey.PortfolioMargin, priority);
 
@@ -125,8 +125,8 @@ public class BinanceCoinMFuturesPortfolioTradingClient : BinanceClient, IBinance
 
         // The same query parameters go to both the regular and the conditional endpoints, and
         // their results are merged into one array.
-        Task.WaitAll([ordersTask, conditionalOrdersTask], cancellation);
-        return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(ordersTask.Result, conditionalOrdersTask.Result));
+        await Task.WhenAll(ordersTask, conditionalOrdersTask).WaitAsync(cancellation);
+        return BinanceResponse<BinanceOrder[]>.Combine(await ordersTask, await conditionalOrdersTask);
     }
 
     public Task<BinanceResponse<BinanceOrder>> NewOrderAsync(BinanceNewOrderQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
@@ -191,7 +191,7 @@ public class BinanceCoinMFuturesPortfolioTradingClient : BinanceClient, IBinance
         }
     }
 
-    public Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
+    public async Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
     {
         var metadata = new BinanceApiCallMetadata(BinanceApiLimitsKey.PortfolioMargin, priority);
 
@@ -202,12 +202,12 @@ public class BinanceCoinMFuturesPortfolioTradingClient : BinanceClient, IBinance
         // Both cancel-all calls always run, even if one of them fails. The regular-order error is
         // reported first, and on success only the regular-order result is returned, so the
         // conditional result is dropped.
-        Task.WaitAll([cancelAllOrdersTask, cancelAllConditionalOrdersTask], cancellation);
+        await Task.WhenAll(cancelAllOrdersTask, cancelAllConditionalOrdersTask).WaitAsync(cancellation);
         if (cancelAllOrdersTask.Result.Error is not null)
-            return cancelAllOrdersTask;
+            return cancelAllOrdersTask.Result;
         if (cancelAllConditionalOrdersTask.Result.Error is not null)
-            return cancelAllConditionalOrdersTask;
-        return cancelAllOrdersTask;
+            return cancelAllConditionalOrdersTask.Result;
+        return cancelAllOrdersTask.Result;
     }
 
     public Task<BinanceResponse<BinanceAccountTrade[]>> GetAccountTradesAsync(BinanceAccountTradesQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)

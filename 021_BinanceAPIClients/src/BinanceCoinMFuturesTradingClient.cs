@@ -87,7 +87,7 @@ public class BinanceCoinMFuturesTradingClient : BinanceClient, IBinanceTradingCl
             cancellation);
     }
 
-    public Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
+    public async Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
     {
         // Ordinary and conditional (algo) open orders come from separate endpoints. Both are
         // started before waiting, so they run at the same time and each takes its own slot in the
@@ -110,18 +110,16 @@ public class BinanceCoinMFuturesTradingClient : BinanceClient, IBinanceTradingCl
             new BinanceApiCallMetadata(BinanceApiLimitsKey.CoinFutures, priority),
             cancellation);
 
-        // Blocks the calling thread until both calls finish, so the returned task is already
-        // complete. If cancellation fires, WaitAll throws OperationCanceledException here instead
-        // of returning a faulted task. If either call faults, WaitAll throws an AggregateException
-        // before anything is combined.
-        Task.WaitAll([request1, request2], cancellation);
+        // Waits for both calls without blocking the calling thread. Cancellation or a fault in
+        // either call ends the returned task before anything is combined.
+        await Task.WhenAll(request1, request2).WaitAsync(cancellation);
 
         // Combine merges the two responses into one array of orders, so callers see both order
         // kinds as a single list.
-        return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(request1.Result, request2.Result));
+        return BinanceResponse<BinanceOrder[]>.Combine(await request1, await request2);
     }
 
-    public Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
+    public async Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
     {
         var request1 = Limiter.ApiCall(
            () => TradingApi.GetAllOrdersAsync(queryParams, cancellation),
@@ -135,11 +133,11 @@ public class BinanceCoinMFuturesTradingClient : BinanceClient, IBinanceTradingCl
             new BinanceApiCallMetadata(BinanceApiLimitsKey.CoinFutures, priority),
             cancellation);
 
-        // Same blocking wait as the open-orders query: the method waits synchronously and any
-        // cancellation or fault surfaces as an exception here.
-        Task.WaitAll([request1, request2], cancellation);
+        // Same wait as the open-orders query: any cancellation or fault surfaces through the
+        // returned task.
+        await Task.WhenAll(request1, request2).WaitAsync(cancellation);
 
-        return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(request1.Result, request2.Result));
+        return BinanceResponse<BinanceOrder[]>.Combine(await request1, await request2);
     }
     
     public Task<BinanceResponse<BinanceOrder>> NewOrderAsync(BinanceNewOrderQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
@@ -218,7 +216,7 @@ public class BinanceCoinMFuturesTradingClient : BinanceClient, IBinanceTradingCl
            cancellation);
     }
 
-    public Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
+    public async Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
     {
         // Cancels ordinary and conditional orders on the symbol with two parallel calls, each
         // counted by the limiter.
@@ -232,11 +230,10 @@ public class BinanceCoinMFuturesTradingClient : BinanceClient, IBinanceTradingCl
            new BinanceApiCallMetadata(BinanceApiLimitsKey.CoinFutures, priority),
            cancellation);
 
-        Task.WaitAll([request1, request2], cancellation);
+        await Task.WhenAll(request1, request2).WaitAsync(cancellation);
 
-        // The two results are merged through the BinanceOrder[] response type, even though the
-        // method returns a cancel-all result type.
-        return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(request1.Result, request2.Result));
+        // The two results are merged through the cancel-all result response type.
+        return BinanceResponse<BinanceCancelAllOrdersResult>.Combine(await request1, await request2);
     }
 
     public Task<BinanceResponse<BinanceAccountTrade[]>> GetAccountTradesAsync(BinanceAccountTradesQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
