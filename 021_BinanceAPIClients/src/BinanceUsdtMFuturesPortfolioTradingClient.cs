@@ -72,7 +72,7 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
             cancellation);
     }
         
-    public Task<BinanceResponse<BinanceAccountInformation>> GetAccountInformationAsync(
+    public async Task<BinanceResponse<BinanceAccountInformation>> GetAccountInformationAsync(
         BinanceRequestPriority priority,
         CancellationToken cancellation)
     {
@@ -89,10 +89,9 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
             metadata,
             cancellation);
 
-        // Both calls are already queued on the limiter, so they run concurrently; this wait blocks
-        // the calling thread until both finish and throws if the token is cancelled, even though
-        // the method returns a Task.
-        Task.WaitAll([task1, task2], cancellation);
+        // Both calls are already queued on the limiter, so they run concurrently; this waits
+        // asynchronously until both finish and throws if the token is cancelled.
+        await Task.WhenAll(task1, task2).WaitAsync(cancellation);
 
         var response1 = task1.Result;
 
@@ -100,7 +99,7 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
         // dropped in that case.
         if (response1.Error != null)
         {
-            return Task.FromResult(new BinanceResponse<BinanceAccountInformation> { Error = response1.Error });
+            return new BinanceResponse<BinanceAccountInformation> { Error = response1.Error };
         }
             
         var response2 = task2.Result;
@@ -109,7 +108,7 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
         // balances.
         if (response2.Error != null || response2.Content == null)
         {
-            return task2;
+            return await task2;
         }
 
         // The balances are written into the account object held by task2, so returning task2
@@ -120,7 +119,7 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
             response2.Content.Balances = response1.Content;
         }
 
-        return task2;
+        return await task2;
     }
         
     public Task<BinanceResponse<BinanceUserRebatesInfo>> GetUserRebatesInfoAsync(
@@ -136,7 +135,7 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
             cancellation);
     }
 
-    public Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(
+    public async Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(
         string? symbol,
         bool? isIsolated,
         BinanceRequestPriority priority, 
@@ -160,12 +159,12 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
 
         // Plain and algo open orders come from separate endpoints; both must finish before their
         // results can be combined into one list.
-        Task.WaitAll([task1, task2], cancellation);
+        await Task.WhenAll(task1, task2).WaitAsync(cancellation);
             
-        return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(task1.Result, task2.Result));
+        return BinanceResponse<BinanceOrder[]>.Combine(await task1, await task2);
     }
 
-    public Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams,
+    public async Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams,
         BinanceRequestPriority priority,
         CancellationToken cancellation)
     {
@@ -183,9 +182,9 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
 
         // The same query parameters object is sent to both the plain and the algo endpoint, so any
         // field set on it goes to both.
-        Task.WaitAll([task1, task2], cancellation);
+        await Task.WhenAll(task1, task2).WaitAsync(cancellation);
             
-        return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(task1.Result, task2.Result));
+        return BinanceResponse<BinanceOrder[]>.Combine(await task1, await task2);
     }
 
     public Task<BinanceResponse<BinanceOrder>> NewOrderAsync(BinanceNewOrderQueryParams queryParams,
@@ -273,7 +272,7 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
             cancellation);
     }
 
-    public Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(
+    public async Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(
         string symbol,
         bool? isIsolated,
         BinanceRequestPriority priority,
@@ -297,21 +296,21 @@ public class BinanceUsdtMFuturesPortfolioTradingClient(
 
         // Plain and algo orders on the symbol are cancelled in parallel, and both must finish
         // before either result is reported.
-        Task.WaitAll([task1, task2], cancellation);
+        await Task.WhenAll(task1, task2).WaitAsync(cancellation);
             
         // The first error wins, in order plain then algo. When both succeed only the plain result
         // is returned, and the algo cancel result is discarded.
         if (task1.Result.Error != null)
         {
-            return task1;
+            return await task1;
         }
 
         if (task2.Result.Error != null)
         {
-            return task2;
+            return await task2;
         }
 
-        return task1;
+        return await task1;
     }
 
     public Task<BinanceResponse<BinanceAccountTrade[]>> GetAccountTradesAsync(
