@@ -75,7 +75,7 @@ namespace BinanceAPI.Clients
 
         #region Orders
 
-        public Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
+        public async Task<BinanceResponse<BinanceOrder[]>> GetCurrentOpenOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
         {
             // Open orders live in two places, regular and conditional (algo), so both lists are
             // fetched and merged. Each call is queued separately in the limiter at the same
@@ -89,18 +89,17 @@ namespace BinanceAPI.Clients
             var algotask = Limiter.ApiCall(() => TradingApi.GetCurrentOpenAlgoOrdersAsync(new BinanceOpenOrdersQueryParams { Symbol = symbol }, cancellation),
                 new BinanceApiCallMetadata(BinanceApiLimitsKey.UsdtFutures, priority), cancellation);
 
-            // Blocks the calling thread until both the regular and the algo order lookups finish,
-            // then returns an already-completed task, so the method never yields to its caller.
-            // Cancelling the token makes WaitAll throw instead of returning a partial result, and
-            // a fault in either call surfaces here as an AggregateException.
-            Task.WaitAll([regtask, algotask], cancellation);
+            // Waits for both the regular and the algo order lookups without blocking the calling
+            // thread. Cancelling the token ends the returned task instead of returning a partial
+            // result, and a fault in either call ends it too.
+            await Task.WhenAll(regtask, algotask).WaitAsync(cancellation);
 
             // Combine merges the two responses into one, so callers see regular and conditional
             // orders as a single array.
-            return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(regtask.Result, algotask.Result));
+            return BinanceResponse<BinanceOrder[]>.Combine(await regtask, await algotask);
         }
 
-        public Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
+        public async Task<BinanceResponse<BinanceOrder[]>> GetAllOrdersAsync(BinanceOrdersQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
         {
             var regTask = Limiter.ApiCall(() => TradingApi.GetAllOrdersAsync(queryParams, cancellation),
                 new BinanceApiCallMetadata(BinanceApiLimitsKey.UsdtFutures, priority), cancellation);
@@ -109,10 +108,10 @@ namespace BinanceAPI.Clients
                 new BinanceApiCallMetadata(BinanceApiLimitsKey.UsdtFutures, priority), cancellation);
 
             // Same two-source pattern as for open orders: both histories use the same query params
-            // and are awaited synchronously before merging.
-            Task.WaitAll([regTask, algoTask], cancellation);
+            // and are both awaited before merging.
+            await Task.WhenAll(regTask, algoTask).WaitAsync(cancellation);
 
-            return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(regTask.Result, algoTask.Result));
+            return BinanceResponse<BinanceOrder[]>.Combine(await regTask, await algoTask);
         }
 
         public Task<BinanceResponse<BinanceOrder>> NewOrderAsync(BinanceNewOrderQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
@@ -177,7 +176,7 @@ namespace BinanceAPI.Clients
                 new BinanceApiCallMetadata(BinanceApiLimitsKey.UsdtFutures, priority), cancellation);
         }
 
-        public Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
+        public async Task<BinanceResponse<BinanceCancelAllOrdersResult>> CancelAllOrdersAsync(string symbol, bool? isIsolated, BinanceRequestPriority priority, CancellationToken cancellation)
         {
             var regTask = Limiter.ApiCall(() => TradingApi.CancelAllOrdersAsync(new BinanceCancelAllOrdersOnSymbolQueryParams(symbol)
             {
@@ -191,14 +190,13 @@ namespace BinanceAPI.Clients
             }, cancellation),
                 new BinanceApiCallMetadata(BinanceApiLimitsKey.UsdtFutures, priority), cancellation);
 
-            // Both cancel-all requests are issued even if one of them fails; WaitAll waits for
-            // both before any result is read.
-            Task.WaitAll([regTask, algoTask], cancellation);
+            // Both cancel-all requests are issued even if one of them fails; both are awaited
+            // before any result is read.
+            await Task.WhenAll(regTask, algoTask).WaitAsync(cancellation);
 
-            // Combine is invoked on BinanceResponse<BinanceOrder[]> while the method returns
-            // BinanceResponse<BinanceCancelAllOrdersResult>, so the merged value must be
-            // convertible to the declared return type.
-            return Task.FromResult(BinanceResponse<BinanceOrder[]>.Combine(regTask.Result, algoTask.Result));
+            // Combine is invoked on BinanceResponse<BinanceCancelAllOrdersResult>, matching the
+            // declared return type of this method.
+            return BinanceResponse<BinanceCancelAllOrdersResult>.Combine(await regTask, await algoTask);
         }
 
         public Task<BinanceResponse<BinanceAccountTrade[]>> GetAccountTradesAsync(BinanceAccountTradesQueryParams queryParams, BinanceRequestPriority priority, CancellationToken cancellation)
