@@ -129,6 +129,34 @@ public class RestClientTests : IAsyncLifetime
     }
 
     [Fact]
+    public async Task TooManyRequests_CallerCancelledDuringThePause_LaterCallsStillGoThrough()
+    {
+        // At second 59 the shared pause after a too-many-requests reply lasts one second.
+        BinanceApiLimiter.UtcTimeFunc = () => new DateTime(2024, 1, 1, 12, 0, 59, DateTimeKind.Utc);
+        try
+        {
+            var limiter = Limiter("pause");
+            var metadata = new BinanceApiCallMetadata(BinanceApiLimitsKey.Spot, BinanceRequestPriority.Medium);
+            Task<Refit.ApiResponse<string>> Reply(System.Net.HttpStatusCode status, string content) => Task.FromResult(new Refit.ApiResponse<string>(
+                new HttpResponseMessage(status) { RequestMessage = new HttpRequestMessage(HttpMethod.Get, server.BaseAddress + "/api/v3/ping") },
+                content, new Refit.RefitSettings()));
+
+            // The caller whose call met the reply cancels while the pause runs.
+            using var cancellation = new CancellationTokenSource();
+            var first = await limiter.ApiCall(() => { cancellation.Cancel(); return Reply(System.Net.HttpStatusCode.TooManyRequests, null); }, metadata, cancellation.Token);
+            Assert.Null(first.Content);
+
+            var next = await limiter.ApiCall(() => Reply(System.Net.HttpStatusCode.OK, "pong"), metadata, default);
+            Assert.Null(next.Error);
+            Assert.Equal("pong", next.Content);
+        }
+        finally
+        {
+            BinanceApiLimiter.UtcTimeFunc = null;
+        }
+    }
+
+    [Fact]
     public async Task PortfolioMarginCoinM_RoutesByOrderType_AndMergesOpenOrders()
     {
         var client = new BinanceCoinMFuturesPortfolioTradingClient(TestSetup.Config(server.BaseAddress), Limiter("pm"), null);

@@ -78,10 +78,9 @@ namespace BinanceAPI.Clients.Business
                         // Only the first too-many-requests reply creates the pause; later callers
                         // await the same task. The continuation clears the field when it runs.
                         currentWaitingTask = waitingTask ??
-                                             (waitingTask = Task.Delay(BinanceApiLimiter.GetTimeToNextMinute(), cancellation)
+                                             (waitingTask = Task.Delay(BinanceApiLimiter.GetTimeToNextMinute())
                                                  .ContinueWith(
-                                                     _ => waitingTask = null,
-                                                     cancellation));
+                                                     _ => waitingTask = null));
 
                         if (tooManyRequestsNotificationLimiter.IsAllowed())
                             Notify("Too many requests. All requests are freezed until next minute");
@@ -112,7 +111,7 @@ namespace BinanceAPI.Clients.Business
 
                 result.Error = error;
             }
-            catch (TaskCanceledException)
+            catch (TaskCanceledException) when (cancellation.IsCancellationRequested)
             {
             }
             catch (Exception e)
