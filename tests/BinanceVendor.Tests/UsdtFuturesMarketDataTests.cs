@@ -59,4 +59,18 @@ public sealed class UsdtFuturesMarketDataTests
         Assert.Contains("GET /fapi/v1/fundingRate", fixture.Server.Requests);
         Assert.Contains(bars, b => b.FundingRate == 0.0001);
     }
+
+    // The top-of-book keeper (diff-driven level 1): a diff whose first bid lies below the best bid 100 and whose second
+    // removes it moves the best bid to 99, so a quote of 99 comes out.
+    [Fact]
+    public void A_diff_removing_the_best_bid_behind_a_lower_level_yields_the_new_best_bid()
+    {
+        var tracker = new global::BinanceVendor.Business.BinanceTopOfBookTracker();
+        tracker.Load(new BinanceAPI.Models.MarketData.BinanceOrderBook { BidsArray = [[99m, 1m], [100m, 1m]], AsksArray = [[101m, 1m]] });
+
+        var ticker = tracker.Update(new BinanceAPI.Models.MarketData.BinanceDiffDepth { Symbol = "BTCUSDT", BidsArray = [[99m, 2m], [100m, 0m]], AsksArray = [] });
+
+        Assert.NotNull(ticker);
+        Assert.Equal((99m, 2m, 101m), (ticker.BidPrice, ticker.BidQuantity, ticker.AskPrice));
+    }
 }

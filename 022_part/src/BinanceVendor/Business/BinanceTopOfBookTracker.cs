@@ -107,7 +107,7 @@ namespace BinanceVendor.Business
             }
 
             /// <summary>
-            /// Returns whether the first level of the diff may change this side's best price,
+            /// Returns whether any level of the diff may change this side's best price,
             /// judged against the book before the diff is applied.
             /// </summary>
             public bool Update(IDictionary<decimal, decimal> levels)
@@ -127,27 +127,28 @@ namespace BinanceVendor.Business
                     var bestPrice = best.Key;
                     var bestQuantity = best.Value;
 
-                    // First level of the update
-                    var first = levels.First();
-
-                    var price = first.Key;
-                    var quantity = first.Value;
-
-                    // Only the first level is checked; a change deeper in the diff that moves the
-                    // best is not reported.
-                    if (bestPrice == price)
+                    // Every level of the update
+                    foreach (var first in levels)
                     {
-                        if (quantity == decimal.Zero)
+                        var price = first.Key;
+                        var quantity = first.Value;
+
+                        // Each level is checked; any level that may move the best is reported.
+                        if (bestPrice == price)
+                        {
+                            if (quantity == decimal.Zero || bestQuantity != quantity)
+                                return true;
+
+                            continue;
+                        }
+
+                        // Bids improve upward and asks downward, e.g. best bid 100 and diff bid 101 is
+                        // a change, 99 is not.
+                        if (side == QuotePriceType.Bid
+                            ? price > bestPrice
+                            : price < bestPrice)
                             return true;
-
-                        return bestQuantity != quantity;
                     }
-
-                    // Bids improve upward and asks downward, e.g. best bid 100 and diff bid 101 is
-                    // a change, 99 is not.
-                    return side == QuotePriceType.Bid
-                        ? price > bestPrice
-                        : price < bestPrice;
                 }
 
                 catch (Exception ex)
