@@ -51,6 +51,7 @@ namespace BinanceVendor
 
         public override ConnectionResult Connect(ConnectRequestParameters parameters)
         {
+            Disconnected = false;
             Id = parameters.ConnectionId + a.co.냎() + GetType().Name;
 
             // Events are attached after registration; Disconnect detaches these same three
@@ -84,7 +85,7 @@ namespace BinanceVendor
         }
 
         /// <summary>
-        /// The flag is only ever set here; nothing in this class sets it back to false.
+        /// The flag is set here; Connect sets it back to false.
         /// </summary>
         protected void MarkDisconnected()
         {
