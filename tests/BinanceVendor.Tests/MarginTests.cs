@@ -236,4 +236,30 @@ public sealed class MarginTests
         settings.GetItemByName("{cAmount}").Value = amount;
         operation.Execute(settings);
     }
+
+    // Loading the history again with ForceReload (a reload of the trades panel) brings the same fills back, not none.
+    [Fact]
+    public void Reloads_the_margin_trades_history()
+    {
+        var connection = Connect("margin-reloader", "margin-reloader-secret");
+        try
+        {
+            var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+            {
+                Symbol = connection.BusinessObjects.GetSymbol("BTCUSDT"), Account = connection.BusinessObjects.Accounts.Single(), Side = Side.Buy,
+                OrderTypeId = OrderType.Market, Quantity = 0.01, TimeInForce = TimeInForce.GTC,
+            });
+            Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
+            var request = new TradesHistoryRequestParameters { From = DateTime.UtcNow.AddHours(-1), To = DateTime.UtcNow.AddMinutes(1) };
+            Assert.Equal(new[] { placed.OrderId }, Core.Instance.GetTrades(request, connection.Id).Select(t => t.OrderId));
+
+            request.ForceReload = true;
+
+            Assert.Equal(new[] { placed.OrderId }, Core.Instance.GetTrades(request, connection.Id).Select(t => t.OrderId));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }

@@ -46,11 +46,11 @@ internal class SymbolHistoryCache<T> : IDisposable where T : IBinanceUniqueObjec
         var task = _runningTasks.GetOrAdd(symbol, _ =>
         {
             var loadTask = Task.Run(() => Load(request), cancellation); // 이건 캐시 해당 심볼 업데이트 관련 일만 하는 특별한 작업이라서 
-            // Removes the finished task so the next call starts a fresh load instead of reusing a
-            // completed result.
-            loadTask.ContinueWith(finished => _runningTasks.TryRemove(symbol, out finished), cancellation);
             return loadTask;
         });
+        // Removes the finished task so the next call starts a fresh load instead of reusing a
+        // completed result.
+        task.ContinueWith(finished => _runningTasks.TryRemove(new KeyValuePair<string, Task<T[]>>(symbol, finished)), CancellationToken.None);
 
         return task.GetResultWithoutContextCapturing();
     }
@@ -87,6 +87,8 @@ internal class SymbolHistoryCache<T> : IDisposable where T : IBinanceUniqueObjec
                 var toMs = chunk.To.ToUnixMilliseconds();
 
                 var lastIds = new Dictionary<string, long>();
+
+                var failed = false;
 
                 do
                 {
@@ -131,10 +133,11 @@ internal class SymbolHistoryCache<T> : IDisposable where T : IBinanceUniqueObjec
                     catch (Exception ex)
                     {
                         Core.Instance.Loggers.Log(ex, $"{nameof(Load)} : {typeof(T).Name}", LoggingLevel.System);
+                        failed = true;
                     }
                 } while (page?.Length == _pageLimit);
 
-                if (cancellation.IsCancellationRequested)
+                if (cancellation.IsCancellationRequested || failed)
                     break;
 
                 // FromTime moves back only after a full chunk; a cancelled chunk is not marked
@@ -179,6 +182,7 @@ internal class SymbolHistoryCache<T> : IDisposable where T : IBinanceUniqueObjec
         public void Reset()
         {
             FromTime = DateTime.MaxValue;
+            _minId = long.MaxValue;
             _items = Enumerable.Empty<T>();
         }
 
