@@ -72,6 +72,7 @@ internal class SymbolPriorityComparer : IComparer<BinanceSymbol>
 
 	private int GetPriority(string symbolName)
 	{
+		var rankOffset = 0;
 		for (var priorityLoopIndex = 0; priorityLoopIndex < _prioritySymbols.Length; priorityLoopIndex++)
 		{
 			var symbolNames = _prioritySymbols[priorityLoopIndex];
@@ -79,12 +80,12 @@ internal class SymbolPriorityComparer : IComparer<BinanceSymbol>
 			{
 				if (symbolName == symbolNames[sarchSymbolLoopIndex])
 				{
-					// The rank multiplies the level by the position within it. Level 1, position 3
-					// gives 3, and level 2, position 1 gives 2, so the two levels interleave
-					// instead of one coming strictly first.
-					return (priorityLoopIndex + 1) * (sarchSymbolLoopIndex + 1);
+					// The rank is the position within the level, offset by the sizes of all earlier
+					// levels, so every symbol of a level comes strictly before the next level.
+					return rankOffset + sarchSymbolLoopIndex + 1;
 				}
 			}
+			rankOffset += symbolNames.Length;
 		}
 
 		// A symbol missing from every list sorts after all listed ones, and unlisted symbols
