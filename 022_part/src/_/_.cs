@@ -240,8 +240,8 @@ namespace 낗
 		}
 
 		/// <summary>
-		/// Falls back to the base loader when the strategy cannot load per symbol, yet the
-		/// background load below still runs when a strategy exists.
+		/// Falls back to the base loader when the strategy cannot load per symbol; otherwise the
+		/// strategy loads in the background.
 		/// </summary>
 		public override void GetTrades(TradesHistoryRequestParameters parameters, AccountTradesLoadingCallback callback)
 		{
@@ -249,6 +249,7 @@ namespace 낗
 			if (accountTradesLoadingStrategy == null || !accountTradesLoadingStrategy.AllowSingleSymbolLoading)
 			{
 				base.GetTrades(parameters, callback);
+				return;
 			}
 			Task.Run(() =>
 			{
@@ -932,8 +933,8 @@ namespace 낗
 				EndTime = new long?(value2.ToUnixMilliseconds()),
 				Limit = new int?(1000)
 			}, BinanceRequestPriority.Normal, cancellationToken).낿(out binanceError);
-			// A null array without an error would throw here.
-			if (binanceError != null || array.Length == 0)
+			// A null or empty array yields an empty report.
+			if (binanceError != null || array == null || array.Length == 0)
 			{
 				return report;
 			}
