@@ -123,8 +123,9 @@ internal class SymbolHistoryCache<T> : IDisposable where T : IBinanceUniqueObjec
                             }
 
                             // Paging advances by time, not Id, so items sharing that millisecond
-                            // come back on the next page and are filtered above.
-                            fromMs = page.Last().Time;
+                            // come back on the next page and are filtered above; a page that ends
+                            // at the time it started from moves one past it.
+                            fromMs = page.Last().Time == fromMs ? fromMs + 1 : page.Last().Time;
                         }
                         else
                             break;

@@ -102,9 +102,9 @@ namespace 낙
 
                     // The next page starts at the last item's time, not one past it. This keeps
                     // items that share that millisecond, and the id check drops the repeats. If a
-                    // full page's items all share one timestamp, the start does not move and the
-                    // same page is requested again.
-                    intervalStartTime = items.Last().Time;
+                    // page ends at the time it started from, the start moves one past that time so
+                    // the same page is not requested again.
+                    intervalStartTime = items.Last().Time == intervalStartTime ? intervalStartTime + 1 : items.Last().Time;
 
                     if (logger is not null)
                     {
