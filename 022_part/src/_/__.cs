@@ -726,9 +726,13 @@ namespace 낗
                     continue;
                 }
 
-                bar.FundingRate = fundingRate.Value;
-
                 var nextBar = barIndex < barItems.Length - 1 ? barItems[barIndex + 1] : null;
+                var previousTime = fundingRateIndex > 0 ? fundingRates[fundingRateIndex - 1].FundingTime.AsUnixMillisecondsToDateTime() : DateTime.MinValue;
+                // A bar that already holds a rate from its own span keeps it.
+                if (nextBar == null || timestamp <= nextBar.TimeLeft || previousTime <= bar.TimeLeft)
+                {
+                    bar.FundingRate = fundingRate.Value;
+                }
                 // The bar index advances only after the last rate inside this bar's span. The
                 // final bar keeps the first rate after its left edge.
                 if (nextBar != null && timestamp < nextBar.TimeLeft)
