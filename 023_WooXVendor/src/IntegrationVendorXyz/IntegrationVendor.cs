@@ -340,7 +340,7 @@ namespace IntegrationVendorXyz
 				Low = kLine.Low ?? 0,
 				Volume = kLine.Volume ?? 0,
 				Trades = kLine.Count ?? 0,
-				Change = kLine.Close.Value - kLine.Open.Value
+				Change = 0
 			};
 			if (kLine.Open.HasValue)
 			{
@@ -362,7 +362,7 @@ namespace IntegrationVendorXyz
 			if (kLine.Low.HasValue)
 				message.Low = kLine.Low.Value;
 			if (kLine.Volume.HasValue)
-				message.Volume = kLine.Amount.Value;
+				message.Volume = kLine.Volume.Value;
 			if (kLine.Count.HasValue)
 				message.Trades = kLine.Count.Value;
 
