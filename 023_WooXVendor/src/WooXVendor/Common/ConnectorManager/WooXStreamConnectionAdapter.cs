@@ -99,9 +99,13 @@ public class WooXStreamConnectionAdapter : IStreamConnectionAdapter
 
         SendPing(cancellationToken);
 
-        // Waits with no timeout and ignores the token, so a pong that never arrives blocks this
-        // call indefinitely.
-        pongReceived.WaitOne();
+        // Waits until a pong arrives, the token is cancelled or 10 seconds pass (the stream manager
+        // pings with no token); a ping left without its pong fails.
+        if (WaitHandle.WaitAny(new[] { pongReceived, cancellationToken.WaitHandle }, TimeSpan.FromSeconds(10)) != 0)
+        {
+            cancellationToken.ThrowIfCancellationRequested();
+            throw new TimeoutException();
+        }
     }
 
     public bool TryParseMessage(string json, out StreamMetadata streamMetadata, out object message)
