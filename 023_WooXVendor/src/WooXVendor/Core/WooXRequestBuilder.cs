@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Net.Http;
 using System.Text;
@@ -144,7 +145,7 @@ namespace WooXVendor.Core
                 }
                 else
                 {
-                    value_ = param_.Value.ToString();
+                    value_ = Convert.ToString(param_.Value, CultureInfo.InvariantCulture);
                 }
 
                 parameters_[param_.Key] = value_;
@@ -170,7 +171,7 @@ namespace WooXVendor.Core
                 }
                 else
                 {
-                    value_ = param_.Value.ToString();
+                    value_ = Convert.ToString(param_.Value, CultureInfo.InvariantCulture);
                 }
 
                 parameters_[param_.Key] = value_;
