@@ -29,9 +29,9 @@ namespace WooXVendor.Core
 				TokenInfo tokenInfo;
 				if (!this.context.TryGetTokenInfo(pair.Key, out tokenInfo))
 				{
-					// Returning here, not continuing, leaves every later position in the
-					// collection without a freshly computed AvailableBalance.
-					return;
+					// Positions without token info are skipped; later positions in the
+					// collection still get a freshly computed AvailableBalance.
+					continue;
 				}
 				// Outstanding can be signed, so only its size is taken off; a holding of 10 with
 				// outstanding -3 or +3 leaves 7 before interest.
@@ -165,9 +165,9 @@ namespace WooXVendor.Core
 							borrowDebt += totalActiveBuy * (buyCost / buy * (1.0 - info.CollateralRatio.Value));
 						}
 
-						// Holding is added in units while interest is valued at mark, plus pending
+						// Holding and interest are both valued at mark, plus pending
 						// exposure.
-						longPosition += System.Math.Abs(balance.Holding.Value) + System.Math.Abs(balance.Interest.Value) * balance.MarkPrice.Value + balance.PendingExposure.Value;
+						longPosition += System.Math.Abs(balance.Holding.Value) * balance.MarkPrice.Value + System.Math.Abs(balance.Interest.Value) * balance.MarkPrice.Value + balance.PendingExposure.Value;
 					}
 				}
 				else
@@ -415,8 +415,8 @@ namespace WooXVendor.Common
                 double precisionFactor = 100.0;
                 double? scaled = totalPercent * precisionFactor;
                 double? step = scaled / divisor;
-                // Reading .Value throws when GetTotal is null.
-                return (ulong)step.Value;
+                // When GetTotal is null the base step is used.
+                return step.HasValue ? (ulong)step.Value : base.CalculateSliderStep();
             }
             return base.CalculateSliderStep();
         }
