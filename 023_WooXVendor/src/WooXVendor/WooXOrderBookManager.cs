@@ -117,6 +117,11 @@ internal class WooXOrderBookManager
                 var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(10));
                 using var linkedCancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token, welvanix.Token);
                 var snapshot = api.RequestOrderBook(symbol, linkedCancellationTokenSource.Token, out var error);
+                // A load replaced by a newer one leaves the shared state to that load.
+                if (token.IsCancellationRequested)
+                {
+                    return;
+                }
                 if (!string.IsNullOrEmpty(error))
                 {
                     ErrorOccurred?.Invoke(error);
@@ -146,7 +151,6 @@ internal class WooXOrderBookManager
                         var tempDepth = pendingUpdates.Dequeue();
                         if (token.IsCancellationRequested)
                         {
-                            isFailed = true;
                             return;
                         }
                         // Updates whose PrevTs is older than the snapshot timestamp are already
@@ -199,13 +203,22 @@ internal class WooXOrderBookManager
             }
             catch (Exception)
             {
-                isFailed = true;
+                if (!token.IsCancellationRequested)
+                {
+                    isFailed = true;
+                }
             }
             finally
             {
                 // Runs on every exit path, including failure, so a later update can start another
                 // load.
-                isLoadingSnapshot = false;
+                lock (syncRoot)
+                {
+                    if (!token.IsCancellationRequested)
+                    {
+                        isLoadingSnapshot = false;
+                    }
+                }
             }
         });
     }
