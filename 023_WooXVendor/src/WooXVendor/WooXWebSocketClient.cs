@@ -79,16 +79,23 @@ internal class WooXWebSocketClient
     }
 
     /// <summary>
-    /// Waits up to 30 seconds, or until the caller cancels. Wait throws OperationCanceledException
-    /// on either cancellation before the result is read.
+    /// Waits up to 30 seconds, or until the caller cancels; either cancellation returns false.
     /// </summary>
     internal bool Connect(CancellationToken token, out string error)
     {
         var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30.0));
         using var cancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token, welvanix.Token);
-        using var openTask = webSocket.OpenAsync();
-        openTask.Wait(cancellationTokenSource.Token);
-        var result = openTask.Result;
+        var openTask = webSocket.OpenAsync();
+        bool result;
+        try
+        {
+            openTask.Wait(cancellationTokenSource.Token);
+            result = openTask.Result;
+        }
+        catch (OperationCanceledException)
+        {
+            result = false;
+        }
         // The timeout message takes priority over any error recorded by OnError.
         if (welvanix.IsCancellationRequested)
         {
