@@ -94,6 +94,17 @@ namespace BybitV5API.API.RateLimit
                         new BybitRateLimitWaiter(20, TimeSpan.FromSeconds(1))
                 });
 
+            PlaceOrder = new BybitRateLimitWaiterCache(
+                GlobalLimiter,
+                new Dictionary<BybitCategory, BybitRateLimitWaiter> {
+                    [BybitCategory.Linear] =
+                        new BybitRateLimitWaiter(10, TimeSpan.FromSeconds(1)),
+                    [BybitCategory.Inverse] =
+                        new BybitRateLimitWaiter(10, TimeSpan.FromSeconds(1)),
+                    [BybitCategory.Option] =
+                        new BybitRateLimitWaiter(20, TimeSpan.FromSeconds(1))
+                });
+
             // Linear and Inverse leverage changes share one budget of 10 per second.
             BybitRateLimitWaiter linearLeverage =
                 new BybitRateLimitWaiter(10, TimeSpan.FromSeconds(1));
