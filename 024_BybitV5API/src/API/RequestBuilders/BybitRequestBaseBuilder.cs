@@ -29,7 +29,7 @@ namespace BybitV5API.API.RequestBuilders
         {
             // The invariant culture keeps a period as the decimal separator; for example 0.5 stays
             // "0.5" under any locale.
-            AddOrUpdateParameterPrivate(key, value.ToString(System.Globalization.CultureInfo.InvariantCulture));
+            AddOrUpdateParameterPrivate(key, value.ToString("0.##############################", System.Globalization.CultureInfo.InvariantCulture));
         }
 
         protected  void AddOrUpdateParameterPrivate(string key, string invariantValue)
