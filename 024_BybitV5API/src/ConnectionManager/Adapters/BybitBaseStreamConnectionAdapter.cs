@@ -45,15 +45,18 @@ namespace BybitV5API.ConnectionManager.Adapters
         }
 
         /// <summary>
-        /// Blocks the caller until a ping or pong message arrives and sets the event; there is no
-        /// timeout, so the wait ends only on that reply.
+        /// Blocks the caller until a ping or pong message arrives and sets the event, until the
+        /// token is cancelled, or for at most 10 seconds (the stream manager pings with no token);
+        /// a ping left without its reply fails.
         /// </summary>
         public void Ping(CancellationToken token)
         {
             // Reset before sending so a reply from an earlier ping cannot release this wait.
             pingResetEvent.Reset();
             SendMessage(new BybitWebSocketRequest { Op = PING }, token);
-            pingResetEvent.WaitOne();
+            if (WaitHandle.WaitAny(new WaitHandle[] { pingResetEvent, token.WaitHandle }, TimeSpan.FromSeconds(10)) == WaitHandle.WaitTimeout)
+                throw new TimeoutException();
+            token.ThrowIfCancellationRequested();
         }
 
         /// <summary>
