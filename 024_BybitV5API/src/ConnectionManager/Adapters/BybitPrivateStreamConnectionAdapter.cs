@@ -30,7 +30,7 @@ namespace BybitV5API.ConnectionManager.Adapters
 
         /// <summary>
         /// All requests share the empty key, so the lock allows only one request in flight; any
-        /// operation reply then counts as its answer.
+        /// operation reply other than ping or pong then counts as its answer.
         /// </summary>
         public override object SendRequest(object message, CancellationToken token)
         {
@@ -52,13 +52,14 @@ namespace BybitV5API.ConnectionManager.Adapters
 
         protected override bool OnProcessOperationMessage(string operation, JsonDocument jsonDocument, out StreamMetadata streamMetadata, out object message)
         {
-            // The base always returns false, so every operation message, including pings and
-            // subscribe replies, is passed to the waiter and reported as parsed.
+            // The base always returns false, so every operation message except ping and pong is
+            // passed to the waiter, and all are reported as parsed.
             bool isParsed = base.OnProcessOperationMessage(operation, jsonDocument, out streamMetadata, out message);
 
             if (isParsed == false)
             {
-                responseWaiter.CheckResponse(string.Empty, jsonDocument);
+                if (operation != "ping" && operation != "pong")
+                    responseWaiter.CheckResponse(string.Empty, jsonDocument);
                 isParsed = true;
             }
 
