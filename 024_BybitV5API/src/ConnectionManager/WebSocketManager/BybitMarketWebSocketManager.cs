@@ -131,9 +131,12 @@ internal class BybitMarketWebSocketManager : BybitWebSocketManager
 
             subscriber.RemoveSubscription(type, metadata);
 
-            // The name is removed from routing even if other types still use this stream, so
-            // messages for it stop being routed until it is subscribed again.
-            _ = subscribersByStreamsMapper.TryRemove(name, out _);
+            // The name is removed from routing only once no other type still uses this stream,
+            // so messages for the remaining types keep being routed.
+            if (!subscriber.ContainsStream(name))
+            {
+                _ = subscribersByStreamsMapper.TryRemove(name, out _);
+            }
 
             // Count of 1 means only the Daybar stream remains, so the paired Daybar subscription
             // is removed next.
