@@ -32,6 +32,7 @@ namespace BybitV5API.ConnectionManager.WebSocketManager
         internal void Connect(BybitStreamListener listener, StreamConnectionManagerConfig config)
         {
             this.Listener = listener;
+            this.LastErrorMessage = null;
 
             // The factory returns the manager that owns the connection for this listener; events
             // are attached only after registration so handlers see that manager.
