@@ -54,6 +54,23 @@ public class BybitV5ApiTests
         Assert.Equal(1 + k % 7, candles[0].Volume);
     }
 
+    // 1501 minutes come back in two pages (1000 + 501); the page boundary's candle only once.
+    [Fact]
+    public void CandlesOverMoreThanOnePage_ComeBackOnceEach()
+    {
+        using var server = new BybitServer(API_KEY, SECRET);
+        server.AddSpotInstrument("BTCUSDT", "BTC", "USDT", "0.01");
+        var client = new BybitMarketClient(Settings(server));
+        var btc = client.GetSpotSymbols(CancellationToken.None, out _).Single();
+
+        var to = new DateTime(2024, 1, 2, 0, 0, 0, DateTimeKind.Utc);
+        var candles = client.GetLastHistoryCandles(btc, to.AddMinutes(-1500), to, BybitCandlePeriod.Min1, CancellationToken.None, out var error);
+
+        Assert.True(string.IsNullOrEmpty(error), error);
+        Assert.Equal(1501, candles.Length);
+        Assert.Equal(1501, candles.Select(c => c.Time).Distinct().Count());
+    }
+
     [Fact]
     public void SignedRequest_CarriesTheBuildersHmacSignature()
     {

@@ -444,7 +444,7 @@ namespace BybitV5API.Market
         }
 
         /// <summary>
-        /// Pages backwards through the range: each full page moves the end to the time of the
+        /// Pages backwards through the range: each full page moves the end to just before the
         /// page's last candle and requests again, until a page comes back shorter than the limit,
         /// is empty, the start is no longer before the end, or the token is cancelled.
         /// </summary>
@@ -503,7 +503,7 @@ namespace BybitV5API.Market
                     historyCandles.AddRange(response.Result.List);
                     needRepeat = response.Result.List.Length == maxLimit;
                     if (needRepeat)
-                        currentEnd = response.Result.List[^1].Time;
+                        currentEnd = response.Result.List[^1].Time.AddMilliseconds(-1);
                 }
                 else
                 {
@@ -525,7 +525,7 @@ namespace BybitV5API.Market
             var urlBuilder = new StringBuilder(Settings.Rest).Append("/v5/market/open-interest");
             var currentStart = fromTime;
             var currentEnd = toTime;
-            // A full page of 200 triggers another request ending at the last item's time.
+            // A full page of 200 triggers another request ending just before the last item's time.
             var maxLimit = 200;
             var needRepeat = true;
             while (needRepeat && currentStart < currentEnd && !token.IsCancellationRequested)
@@ -546,7 +546,7 @@ namespace BybitV5API.Market
                     historyOpenInterest.AddRange(response.Result.List);
                     needRepeat = response.Result.List.Length == maxLimit;
                     if (needRepeat)
-                        currentEnd = response.Result.List[^1].Time;
+                        currentEnd = response.Result.List[^1].Time.AddMilliseconds(-1);
                 }
                 else
                 {
