@@ -98,6 +98,27 @@ public sealed class DeribitVendorTests
         Assert.Equal((from.AddSeconds(30), AggressorFlag.Sell), (ticks[1].TimeLeft, ticks[1].AggressorFlag));
     }
 
+    // tick history over more than one page (1000 trades): the trade that ends a page is not listed twice, and a trade of
+    // its millisecond left for the next page is not lost
+    [Fact]
+    public void TickHistoryOverTwoPages_ListsEachTradeOnce()
+    {
+        var perpetual = fixture.Connection.BusinessObjects.GetSymbol("BTC-PERPETUAL");
+        var from = DeribitFixture.HistoryStart.AddDays(1);
+        for (var i = 1; i <= 1000; i++)
+            fixture.Server.AddTrade("BTC-PERPETUAL", from.AddSeconds(i), 40000 + i, 1, true);
+        fixture.Server.AddTrade("BTC-PERPETUAL", from.AddSeconds(1000), 41001, 1, true);
+
+        var ticks = perpetual.GetHistory(new HistoryRequestParameters
+        {
+            Symbol = perpetual,
+            Aggregation = new HistoryAggregationTick(HistoryType.Last),
+            FromTime = from,
+            ToTime = from.AddHours(1)
+        }).Cast<HistoryItemLast>().ToArray();
+        Assert.Equal(Enumerable.Range(1, 1001).Select(i => 40000d + i), ticks.Select(t => t.Price));
+    }
+
     [Fact]
     public void Level2_BookChangesArriveAsLevelsDeletedLevelsClosed()
     {

@@ -132,7 +132,10 @@ namespace DeribitVendor
                         underlier = this.CreateSyntheticUnderlier(future, value);
                         // Adding the synthetic underlier to the searched list lets later strikes
                         // of the same expiry match it by name instead of building another.
-                        allContracts.Add(underlier);
+                        if (underlier != null)
+                        {
+                            allContracts.Add(underlier);
+                        }
                     }
 
                     // A strike whose underlier could not be built gets no series and no option
@@ -429,6 +432,7 @@ namespace DeribitVendor
                         // The end stays fixed while the start moves forward page by page, up to
                         // 1000 trades per request in ascending order.
                         long currentEndMs = new DateTimeOffset(requestParameters.ToTime).ToUnixTimeMilliseconds();
+                        var seenTradeIds = new HashSet<string>();
                         bool hasMore = true;
                         while (hasMore)
                         {
@@ -448,8 +452,17 @@ namespace DeribitVendor
                             }
 
                             DeribitTrade[] trades = historyResult.Trades;
+                            int added = 0;
                             foreach (DeribitTrade trade in trades)
                             {
+                                // Trades on the starting millisecond may already have come with
+                                // the previous page.
+                                if (!seenTradeIds.Add(trade.TradeId))
+                                {
+                                    continue;
+                                }
+
+                                added++;
                                 long num = DateTimeOffset.FromUnixTimeMilliseconds(trade.Timestamp).Ticks;
                                 // Trades at exactly FromTime are left out, trades at ToTime are
                                 // kept.
@@ -476,11 +489,12 @@ namespace DeribitVendor
                             }
 
                             hasMore = historyResult.HasMore;
-                            // The next page starts one tick after the last kept trade so it is not
-                            // fetched again.
+                            // The next page starts at the last trade's millisecond, so the trades of
+                            // that millisecond left for the next page come too; a page with nothing
+                            // new moves past its millisecond.
                             if (hasMore)
                             {
-                                dateTime2 = new DateTime(list.Last().TicksLeft + 1, DateTimeKind.Utc);
+                                dateTime2 = DateTimeOffset.FromUnixTimeMilliseconds(trades[trades.Length - 1].Timestamp + (added == 0 ? 1 : 0)).UtcDateTime;
                             }
 
                             if (dateTime2 > requestParameters.ToTime)
@@ -864,7 +878,7 @@ namespace DeribitVendor
             // The name must contain at least one dash, since part one is read as the expiry and
             // part zero as the prefix of the new name.
             string[] array = option.Name.Split('-');
-            if (!DateTime.TryParseExact(array[1], a.j.낒낻(), CultureInfo.InvariantCulture, DateTimeStyles.None, out var result))
+            if (!DateTime.TryParseExact(array[1], a.j.낒낻(), CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal | DateTimeStyles.AdjustToUniversal, out var result))
             {
                 return null;
             }
