@@ -303,7 +303,7 @@ namespace DeribitVendor
             }
             catch (Exception ex)
             {
-                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException.InnerException.Message);
+                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException?.InnerException?.Message ?? ex.InnerException?.Message ?? ex.Message);
                 return result;
             }
         }
@@ -327,7 +327,7 @@ namespace DeribitVendor
             }
             catch (Exception ex)
             {
-                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException.InnerException.Message);
+                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException?.InnerException?.Message ?? ex.InnerException?.Message ?? ex.Message);
                 return result;
             }
         }
@@ -373,7 +373,7 @@ namespace DeribitVendor
             }
             catch (Exception ex)
             {
-                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException.InnerException.Message);
+                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException?.InnerException?.Message ?? ex.InnerException?.Message ?? ex.Message);
                 return result;
             }
         }
@@ -420,7 +420,7 @@ namespace DeribitVendor
             }
             catch (Exception ex)
             {
-                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException.InnerException.Message);
+                result = TradingOperationResult.CreateError(parameters.RequestId, ex.InnerException?.InnerException?.Message ?? ex.InnerException?.Message ?? ex.Message);
                 return result;
             }
         }
@@ -447,7 +447,7 @@ namespace DeribitVendor
             }
             catch (Exception ex)
             {
-                result = TradingOperationResult.CreateError(requestId, ex.InnerException.InnerException.Message);
+                result = TradingOperationResult.CreateError(requestId, ex.InnerException?.InnerException?.Message ?? ex.InnerException?.Message ?? ex.Message);
             }
             finally
             {
@@ -596,6 +596,7 @@ namespace DeribitVendor
             // Paging cursor. Each page starts from the time of the last trade already added, while
             // the end stays fixed.
             var tempTime = dateTimeFrom;
+            var seenTradeIds = new HashSet<string>();
             long endTimestamp = new DateTimeOffset(dateTimeTo).ToUnixTimeMilliseconds();
             bool hasMore = true;
             while (hasMore)
@@ -612,8 +613,16 @@ namespace DeribitVendor
                     break;
                 }
 
+                var added = 0;
                 foreach (var trade in trades.Trades)
                 {
+                    // Trades on the starting millisecond may already be in the report from the
+                    // previous page.
+                    if (!seenTradeIds.Add(Convert.ToString(trade.TradeId)))
+                    {
+                        continue;
+                    }
+                    added++;
                     var row = new ReportRow();
                     var tradeDateTime = DateTimeOffset.FromUnixTimeMilliseconds(trade.Timestamp).UtcDateTime;
                     row.AddCell(trade.InstrumentName);
@@ -641,6 +650,12 @@ namespace DeribitVendor
                     // This moves the cursor forward. With ascending sorting, the next request
                     // begins at this trade's millisecond.
                     tempTime = tradeDateTime;
+                }
+
+                // A page with nothing new moves the cursor past its millisecond.
+                if (added == 0)
+                {
+                    tempTime = tempTime.AddMilliseconds(1);
                 }
 
                 // The loop stops only when the exchange reports no further pages or a request
@@ -1132,10 +1147,13 @@ namespace DeribitVendor
             {
                 balances.TotalInUSD = balances.TotalBalance * rate;
             }
-            // The rates are tried in the order shown. TotalInBTC is computed from TotalInUSD and
-            // is left unset when no rate is found.
-            if (this.crossRateCache.TryGetCrossRate("BTC", "BTC", out rate) ||
-                this.crossRateCache.TryGetCrossRate("BTC", "USD", out rate))
+            // The rates are tried in the order shown. TotalInBTC is computed from the direct BTC
+            // rate, else from TotalInUSD, and is left unset when no rate is found.
+            if (this.crossRateCache.TryGetCrossRate(accountSummary.Currency, "BTC", out rate))
+            {
+                balances.TotalInBTC = balances.TotalBalance * rate;
+            }
+            else if (this.crossRateCache.TryGetCrossRate("BTC", "USD", out rate))
             {
                 balances.TotalInBTC = balances.TotalInUSD / rate;
             }
