@@ -156,7 +156,11 @@ namespace DeribitVendor
           var requestId = result[a.j.냆()].Value<long>();
           var resultChanel = result[a.j.냘()];
 
-          if (responseWaiters.TryGetValue(requestId, out var response))
+          DeribitResponseWaiter<DeribitResponse> response;
+          lock (responseWaiters)
+            responseWaiters.TryGetValue(requestId, out response);
+
+          if (response != null)
           {
             // An error payload takes priority. It is stored as a plain DeribitResponse, so
             // SendRequest returns through its error branch and never casts it to a typed result.
@@ -221,8 +225,9 @@ namespace DeribitVendor
 
         // The quote is always raised, but it is cached only for instruments that already have
         // state from a subscription.
-        if (instruments.TryGetValue(resultData.InstrumentName, out var instr))
-          instr.LastQuote = resultData;
+        lock (instruments)
+          if (instruments.TryGetValue(resultData.InstrumentName, out var instr))
+            instr.LastQuote = resultData;
 
         quotes?.Invoke(resultData);
         return;
@@ -240,7 +245,11 @@ namespace DeribitVendor
         var resultData = data.ToObject<DeribitTicker>();
         instTicker?.Invoke(resultData);
 
-        if (instruments.TryGetValue(resultData.InstrumentName, out var instr))
+        DeribitInstrumentState instr;
+        lock (instruments)
+          instruments.TryGetValue(resultData.InstrumentName, out instr);
+
+        if (instr != null)
         {
           // The index event fires only when the underlying price changes. The stored price is
           // updated after the handlers run, so they still see the old value on the instrument
@@ -438,8 +447,9 @@ namespace DeribitVendor
       DeribitInstrumentState instr;
       // Ticker state is keyed by broker, not by instrument; unsubscribe must pass the same broker
       // key.
-      if (!instruments.TryGetValue(broker, out instr))
-        instruments[broker] = instr = new DeribitInstrumentState();
+      lock (instruments)
+        if (!instruments.TryGetValue(broker, out instr))
+          instruments[broker] = instr = new DeribitInstrumentState();
 
       // This flag keeps the ticker subscribed when other channels on the same key are released.
       instr.IsUsedForSynthetic = true;
@@ -450,8 +460,10 @@ namespace DeribitVendor
     internal void UnsubscribeTicker(string instrument, string broker, CancellationToken token)
     {
       // Without existing state there is nothing to release, so no unsubscribe request is sent.
-      if (!instruments.TryGetValue(broker, out var instr))
-        return;
+      DeribitInstrumentState instr;
+      lock (instruments)
+        if (!instruments.TryGetValue(broker, out instr))
+          return;
 
       instr.IsUsedForSynthetic = false;
 
@@ -470,6 +482,8 @@ namespace DeribitVendor
 
       var @params = new List<object> { channel };
 
+      lock (instruments)
+      {
       if (request == a.j.낢())
       {
         if (!instruments.TryGetValue(instrument, out var instr))
@@ -522,6 +536,7 @@ namespace DeribitVendor
         if (instr is { HasSubscriptions: false })
           instruments.Remove(instrument);
       }
+      }
 
       var requestData = new DeribitRequest
       {
@@ -551,7 +566,8 @@ namespace DeribitVendor
 
       // The waiter is registered before Send so a fast reply can find it. A reused id overwrites
       // an earlier waiter.
-      responseWaiters[response.RequestId] = response;
+      lock (responseWaiters)
+        responseWaiters[response.RequestId] = response;
       socket.Send(request);
       response.WaitForResponse(TimeSpan.FromMinutes(5), token);
 
@@ -574,7 +590,8 @@ namespace DeribitVendor
         Method = request.Method
       };
 
-      responseWaiters[response.RequestId] = response;
+      lock (responseWaiters)
+        responseWaiters[response.RequestId] = response;
       socket.Send(request);
       response.WaitForResponse(TimeSpan.FromMinutes(5), token);
 
