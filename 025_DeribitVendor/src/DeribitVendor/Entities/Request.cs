@@ -18,7 +18,7 @@ namespace DeribitVendor.Entities
 		}
 		private static long incer = 10;
 
-		[Newtonsoft.Json.JsonProperty("jsnrpc")]
+		[Newtonsoft.Json.JsonProperty("jsonrpc")]
 		public string Jsnrpc { get; set; }
 
 		[Newtonsoft.Json.JsonProperty("id")]
