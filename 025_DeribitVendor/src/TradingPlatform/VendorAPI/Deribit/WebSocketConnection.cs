@@ -60,6 +60,7 @@ namespace TradingPlatform.VendorAPI.Deribit
 
 		internal void Close()
 		{
+			timerRequests.Change(Timeout.Infinite, Timeout.Infinite);
 			bufferedProcessor.Stop();
 			webSocket.MessageReceived -= WebSocket_MessageReceived;
 			webSocket.Error -= WebSocket_Error;
