@@ -60,9 +60,9 @@ class CompositeVendor : Vendor
     
     public override PingResult Ping()
     {
-        // Pings only the first vendor, and only when every vendor reports connected. With an empty
-        // list All is true and indexing the first element throws.
-        return connectedVendors.All(u => u.IsConnected) ? connectedVendors[0].Ping() : new PingResult { State = PingEnum.Disconnected };
+        // Pings only the first vendor, and only when the list is not empty and every vendor reports
+        // connected.
+        return connectedVendors.Count > 0 && connectedVendors.All(u => u.IsConnected) ? connectedVendors[0].Ping() : new PingResult { State = PingEnum.Disconnected };
     }
     
     public override IList<MessageRule> GetRules(CancellationToken token)
