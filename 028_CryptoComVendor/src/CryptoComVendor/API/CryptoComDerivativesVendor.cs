@@ -156,8 +156,8 @@ namespace CryptoComVendor.API
 					if (!string.IsNullOrEmpty(error))
 					{
 						PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
-						// On error the bars gathered so far are returned, still newest first,
-						// since the final Reverse is skipped.
+						// On error the bars gathered so far are reversed and returned ascending.
+						list.Reverse();
 						return list;
 					}
 					// Candles are walked from the end of the array, so the array is taken to be
