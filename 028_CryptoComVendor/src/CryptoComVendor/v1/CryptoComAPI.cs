@@ -221,7 +221,7 @@ namespace CryptoComVendor.v1 {
                     waiter.isFinish = true;
                     break;
                 case ApiSettings.REQUEST_METHOD_GET_MARGIN_USER_TRADES:
-                    waiter.Response = message.ToObject<NetResponse<PagedResponse<MarginOrderUserTrade>>>();
+                    waiter.Response = message.ToObject<NetResponse<DataArrayResponse<MarginOrderUserTrade>>>();
                     waiter.isFinish = true;
                     break;
                 default:
