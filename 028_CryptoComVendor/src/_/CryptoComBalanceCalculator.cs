@@ -42,6 +42,7 @@ namespace 냶
                 {
                     this.BalanceProvider = null;
                     this.derivative = null;
+                    this.IsDerivativeSymbol = false;
                 }
 
                 // Re-picks the total and balance assets for the new symbol and recalculates.
