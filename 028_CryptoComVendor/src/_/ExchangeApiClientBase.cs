@@ -83,8 +83,8 @@ namespace 넌
             if (IsConnected && UseUserAPIWebsocket)
             {
                 넌냅 response = this.Authorize(this.apiKey, this.apiSecret, cancellationToken);
-                this.IsAuthorizedUserAPI = response.IsSuccess;
-                error = response.Message;
+                this.IsAuthorizedUserAPI = response?.IsSuccess ?? false;
+                error = response is not null ? response.Message : cancellationToken.IsCancellationRequested ? error : a.o.넏();
                 return this.IsAuthorizedUserAPI;
             }
             return this.IsConnected;
@@ -98,7 +98,8 @@ namespace 넌
             // Subscriptions are not restored by Connect. Callers must subscribe again after
             // reconnecting.
             this.pendingRequests.Clear();
-            this.subscriptions.Clear();
+            lock (this.subscriptions)
+                this.subscriptions.Clear();
         }
         private 넌냅 Authorize(string key, string secret, CancellationToken cancellationToken)
         {
@@ -169,13 +170,17 @@ namespace 넌
         }
         protected void Subscribe(냶넌 instrument, 넌냏 type, bool internalRequest)
         {
-            if (!this.subscriptions.TryGetValue(instrument.Id, out 넌낳 subscription))
+            넌낳 subscription;
+            lock (this.subscriptions)
             {
-                // The entry is stored before OnSubscriptionAdded runs. The default hook calls
-                // SubscribeTicker, which re-enters Subscribe and must find this entry, not create
-                // a second one.
-                this.subscriptions[instrument.Id] = subscription = new 넌낳(instrument);
-                this.OnSubscriptionAdded(subscription);
+                if (!this.subscriptions.TryGetValue(instrument.Id, out subscription))
+                {
+                    // The entry is stored before OnSubscriptionAdded runs. The default hook calls
+                    // SubscribeTicker, which re-enters Subscribe and must find this entry, not create
+                    // a second one.
+                    this.subscriptions[instrument.Id] = subscription = new 넌낳(instrument);
+                    this.OnSubscriptionAdded(subscription);
+                }
             }
 
             if (internalRequest)
@@ -189,19 +194,22 @@ namespace 넌
         }
         protected void Unsubscribe(냶넌 instrument, 넌냏 type, bool internalRequest)
         {
-            if (!this.subscriptions.TryGetValue(instrument.Id, out 넌낳 subscription))
-                return;
-            if (internalRequest)
-                subscription.낭(type);
-            else
-                subscription.넌(type);
-            // Internal requests never remove the entry, only user ones that leave no main
-            // subscription. The removal hook runs before Remove so that its internal ticker
-            // unsubscribe still finds the entry.
-            if (!internalRequest && !subscription.HasMainSubscription)
+            lock (this.subscriptions)
             {
-                this.OnSubscriptionRemoved(subscription);
-                this.subscriptions.Remove(instrument.Id);
+                if (!this.subscriptions.TryGetValue(instrument.Id, out 넌낳 subscription))
+                    return;
+                if (internalRequest)
+                    subscription.낭(type);
+                else
+                    subscription.넌(type);
+                // Internal requests never remove the entry, only user ones that leave no main
+                // subscription. The removal hook runs before Remove so that its internal ticker
+                // unsubscribe still finds the entry.
+                if (!internalRequest && !subscription.HasMainSubscription)
+                {
+                    this.OnSubscriptionRemoved(subscription);
+                    this.subscriptions.Remove(instrument.Id);
+                }
             }
             // The channel unsubscribe is sent even when the entry stays for other channel types.
             this.marketDataWebsocket.낒(new 넌낞
@@ -348,8 +356,10 @@ namespace 넌
             {
                 // Messages for instruments with no subscription entry are dropped.
                 string instrumentName = message.SelectToken(a.o.냁())?.ToString();
-                if (instrumentName is null || !this.subscriptions.TryGetValue(instrumentName, out 넌낳 subscription))
-                    return;
+                넌낳 subscription;
+                lock (this.subscriptions)
+                    if (instrumentName is null || !this.subscriptions.TryGetValue(instrumentName, out subscription))
+                        return;
                 string channel = message.SelectToken(a.o.냱()).ToString();
                 this.ProcessMarketData(subscription, channel, message);
             }
