@@ -39,8 +39,8 @@ namespace 넌
 						Thread.Sleep(interval - elapsed);
 					}
 					count = 0;
-					// The new window starts at the time read before sleeping.
-					windowStart = now;
+					// The new window starts at the time read after sleeping.
+					windowStart = Core.Instance.TimeUtils.DateTimeUtcNow;
 				}
 				else
 				{
