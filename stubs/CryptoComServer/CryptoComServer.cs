@@ -102,8 +102,8 @@ public sealed class CryptoComServer : IDisposable
         {
             long to = long.Parse(request.QueryString["to"]!);
             long step = request.QueryString["period"] switch { "1D" => 86_400_000, "1h" => 3_600_000, _ => 60_000 };
-            // the spot client asks for a count of candles ending at "to"
-            long from = request.QueryString["from"] is string f ? long.Parse(f) : to - long.Parse(request.QueryString["count"]!) * step;
+            // the spot client asks for a count of candles ending at "to"; like the exchange, at most 300 a call
+            long from = request.QueryString["from"] is string f ? long.Parse(f) : to - Math.Min(long.Parse(request.QueryString["count"]!), 300) * step;
             var data = new JArray();
             for (long t = from - from % step; t < to; t += step)
             {

@@ -50,6 +50,20 @@ public class CryptoComVendorTests : IDisposable
         Assert.Equal(new[] { from, from.AddHours(1), from.AddHours(2) }, bars.Select(b => new DateTime(b.TicksLeft, DateTimeKind.Utc)));
     }
 
+    // job: spot history longer than the exchange gives in one call (300 bars) comes in several calls, back to the request's start
+    [Fact]
+    public void LoadsSpotBarsOfALongRangeInSeveralCalls()
+    {
+        var vendor = new CompositeVendor(new SpotMarketDataClient(new SpotPublicApi(Settings), false));
+        vendor.Connect(new ConnectRequestParameters());
+        var from = new DateTime(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc);
+        var bars = vendor.LoadHistory(new HistoryRequestParameters
+        {
+            SymbolId = "BTC_USDT", Aggregation = new HistoryAggregationTime(Period.HOUR1), FromTime = from, ToTime = from.AddHours(400)
+        });
+        Assert.Equal(Enumerable.Range(0, 400).Select(h => from.AddHours(h)), bars.Select(b => new DateTime(b.TicksLeft, DateTimeKind.Utc)).OrderBy(t => t));
+    }
+
     [Fact]
     public void PlacesSignedOrderThroughTradingComposite()
     {

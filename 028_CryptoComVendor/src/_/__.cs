@@ -113,8 +113,8 @@ internal class 냶너(냶냭 client, bool supportMarginTrading) : 넌.넌냨(cli
 		}
 		bool flag = true;
 		DateTime toTime = requestParameters.ToTime;
-		// The flag is cleared at the top of each pass and nothing in the loop sets it back to
-		// true, so at most one batch is requested.
+		// The flag is cleared at the top of each pass and set again once a batch arrives; it stays
+		// cleared when a bar is older than FromTime or no bar older than toTime comes back.
 		while (flag)
 		{
 			flag = false;
@@ -138,12 +138,18 @@ internal class 냶너(냶냭 client, bool supportMarginTrading) : 넌.넌냨(cli
 			{
 				break;
 			}
+			flag = true;
+			DateTime earliest = toTime;
 			for (int i = 0; i < array.Length; i++)
 			{
 				넌.넌널 bar = array[i];
 				if (bar.TimeUtc < requestParameters.FromTime)
 				{
 					flag = false;
+				}
+				if (bar.TimeUtc < earliest)
+				{
+					earliest = bar.TimeUtc;
 				}
 				// Bars outside [FromTime, ToTime] are dropped, so the returned list can be shorter
 				// than the count asked for.
@@ -160,6 +166,11 @@ internal class 냶너(냶냭 client, bool supportMarginTrading) : 넌.넌냨(cli
 					});
 				}
 			}
+			if (earliest >= toTime)
+			{
+				flag = false;
+			}
+			toTime = earliest.AddTicks(-1L);
 		}
 		return list;
 	}
