@@ -463,10 +463,10 @@ internal sealed class CoreLayerFacade
         List<Trade> tradeList = GetTradeHistory(_tradeHistoryTime, int.MaxValue).Result;
         if (tradeList.Count > 0)
         {
-            // The next poll starts one second after the date of the first trade in the list, so
+            // The next poll starts one second after the date of the newest trade in the list, so
             // that trade is not fetched and reported again. If no trades are returned, the start
             // time stays the same.
-            _tradeHistoryTime = (int)new DateTimeOffset(tradeList.First().Date).ToUnixTimeSeconds() + 1;
+            _tradeHistoryTime = (int)new DateTimeOffset(tradeList.Max(item => item.Date)).ToUnixTimeSeconds() + 1;
         }
 
         foreach (Trade trade in tradeList)
@@ -528,10 +528,10 @@ internal sealed class CoreLayerFacade
         }
 
         // Positions kept between snapshots are re-reported on every cycle. The value passed comes
-        // from the old cache.
+        // from the latest snapshot.
         foreach (KeyValuePair<string, Position> intersect in PositionsCache.Intersect(second: latestCache, comparer: new CachedPositionComparer()))
         {
-            PositionUpdated?.Invoke(intersect.Value);
+            PositionUpdated?.Invoke(latestCache[intersect.Key]);
         }
 
         // The cache is swapped only after all events are raised, so handlers see the previous
@@ -547,8 +547,8 @@ internal sealed class CoreLayerFacade
         }
 
         // At most one AccountsRefreshed task runs at a time. Its continuation clears the field so
-        // a later cycle can start another.
-        if (_refreshTask == null)
+        // a later cycle can start another. A task that has already completed is also replaced.
+        if (_refreshTask == null || _refreshTask.IsCompleted)
         {
             _refreshTask = Task.Factory.StartNew(() => AccountsRefreshed?.Invoke()).ContinueWith(_ => _refreshTask = null);
         }
