@@ -148,6 +148,7 @@ namespace PoloniexVendor.Classes.APIAdapters
             catch (Exception ex)
             {
                 Core.Instance.Loggers.Log(ex);
+                result.Error = ex.Message;
             }
 
             return result;
