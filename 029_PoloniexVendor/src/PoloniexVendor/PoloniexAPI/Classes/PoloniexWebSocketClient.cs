@@ -14,6 +14,8 @@ namespace PoloniexVendor.PoloniexAPI.Classes
     {
         private WebSocket webSocket;
 
+        private Action resubscribeOnOpen;
+
         public bool IsConnected
         {
             get
@@ -68,6 +70,8 @@ namespace PoloniexVendor.PoloniexAPI.Classes
 
         private void WebSocket_Opened(object sender, EventArgs e)
         {
+            var resubscribe = System.Threading.Interlocked.Exchange(ref resubscribeOnOpen, null);
+            resubscribe?.Invoke();
             OnConnected();
         }
 
@@ -113,16 +117,20 @@ namespace PoloniexVendor.PoloniexAPI.Classes
             // Copied before Disconnect, which clears SubscriptionCache.
             var cacheTickerByType = System.Linq.Enumerable.ToDictionary(SubscriptionCache.CacheTickerByType, p => p.Key, p => new List<PoloniexTicker>(p.Value));
             Disconnect();
-            Connect();
-            // Each Subscribe call adds the entry back to SubscriptionCache and rebuilds the
-            // channels map.
-            foreach (var pair in cacheTickerByType)
+            // The subscriptions are re-issued once the new socket reports that it is open.
+            resubscribeOnOpen = () =>
             {
-                foreach (var subscribedInstrument in pair.Value)
+                // Each Subscribe call adds the entry back to SubscriptionCache and rebuilds the
+                // channels map.
+                foreach (var pair in cacheTickerByType)
                 {
-                    Subscribe(subscribedInstrument, pair.Key);
+                    foreach (var subscribedInstrument in pair.Value)
+                    {
+                        Subscribe(subscribedInstrument, pair.Key);
+                    }
                 }
-            }
+            };
+            Connect();
         }
 
         public void Disconnect()
