@@ -2,6 +2,7 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 
 namespace PoloniexVendor.PoloniexAPI.Utilities
 {
@@ -54,7 +55,7 @@ namespace PoloniexVendor.PoloniexAPI.Utilities
                     // first value for a name wins.
                     if (strings.Length != 2 ||
                         response.ContainsKey(strings[0]) ||
-                        !double.TryParse(strings[1], out double element))
+                        !double.TryParse(strings[1], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double element))
                         continue;
 
                     response.Add(strings[0], element);
