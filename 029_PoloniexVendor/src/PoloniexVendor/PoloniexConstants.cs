@@ -187,7 +187,7 @@ namespace PoloniexVendor
                 OrderTypeId = OrderType.Limit,
                 Fee = new PnLItem
                 {
-                    AssetID = (t.Side == PoloniexOrderSide.Buy ? t.Ticker.BaseCurrency.Id : t.Ticker.QuotingCurrency.Id).ToString(),
+                    AssetID = (t.Side == PoloniexOrderSide.Buy ? t.Ticker?.BaseCurrency.Id : t.Ticker?.QuotingCurrency.Id)?.ToString(),
                     Value = (t.Side == PoloniexOrderSide.Buy ? t.Amount : t.Total) * t.Fee,
                 },
             };
