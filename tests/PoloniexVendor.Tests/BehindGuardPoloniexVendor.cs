@@ -305,10 +305,8 @@ public sealed class BehindGuardPoloniexVendor : Vendor
 
     private void OnOrderUpdate(PoloniexOrder order)
     {
-        if (orders.ContainsKey(order.OrderId))
-            return;
         order.Ticker = tickerBySymbol.GetValueOrDefault(order.Symbol);
-        orders.Add(order.OrderId, order);
+        orders[order.OrderId] = order;
         PushMessage(order.ToMessageOpenOrder());
     }
 

@@ -648,12 +648,17 @@ namespace PoloniexVendor
             {
                 // The unsubscribe is sent only for a known symbol. The counter lines below index
                 // SubscribedCount directly and throw for an unknown id.
-                PoloniexClient.Unsubscribe(ticker, subscribeType);
+                if (subscribeType != PoloniexSubscribeType.Quote)
+                    PoloniexClient.Unsubscribe(ticker, subscribeType);
             }
 
             if (subscribeType == PoloniexSubscribeType.Quote)
             {
                 SubscribedCount[parameters.SymbolId]--;
+                if (SubscribedCount[parameters.SymbolId] == 0)
+                {
+                    PoloniexClient.Unsubscribe(ticker, PoloniexSubscribeType.Quote);
+                }
             }
 
             if (subscribeType == PoloniexSubscribeType.Ticker)
@@ -838,7 +843,7 @@ namespace PoloniexVendor
         private List<IHistoryItem> GetOrderTradeHistory(HistoryRequestParameters requestParameters)
         {
             var resultArray = new List<IHistoryItem>();
-            var symbol = requestParameters.SymbolId;
+            var symbol = TickerById[requestParameters.SymbolId].PoloniexSymbol;
             var utcCurrentDate = Core.Instance.TimeUtils.DateTimeUtcNow;
 
             // The same 365-day limit as tick history, again changing the caller's FromTime.
@@ -1382,18 +1387,12 @@ namespace PoloniexVendor
         /// </summary>
         private void OnOrderUpdate(PoloniexOrder order)
         {
-            // The first event for an order id creates it and pushes the order messages. Later
-            // updates for a known id are ignored here.
-            if (Orders.ContainsKey(order.OrderId))
-            {
-                return;
-            }
-
+            // Each event for an order id stores its latest state and pushes the order messages.
             if (TickerBySymbol.TryGetValue(order.Symbol, out var ticker))
             {
                 order.Ticker = ticker;
             }
-            Orders.Add(order.OrderId, order);
+            Orders[order.OrderId] = order;
             var msg = order.ToMessageOpenOrder();
             PushMessage(msg);
             var orderHistory = new MessageOrderHistory(msg);
