@@ -100,4 +100,38 @@ public class BracketsStrategiesTests
         Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
         Assert.Equal(TradingOperationResultStatus.Success, run.Result.Status);
     }
+
+    // job: after a close of the position that the connection refuses, the strategy still sizes the brackets to the
+    // position when it grows
+    [Fact]
+    public void AdvancedBrackets_AfterARefusedClose_StillGrowTheBracketsWithThePosition()
+    {
+        var symbol = TradingMarket.AddSymbol(100, 100.25);
+        PlaceOrderRequestParameters EntryWithBrackets()
+        {
+            var request = TradingMarket.Request(symbol, Side.Buy, OrderType.Market, 1);
+            request.StopLoss = SlTpHolder.CreateSL(4, PriceMeasurement.Offset);
+            request.TakeProfit = SlTpHolder.CreateTP(8, PriceMeasurement.Offset);
+            return request;
+        }
+        var strategy = TradingMarket.CreateStrategy("Advanced SL/TP");
+
+        var run = TradingMarket.Run(strategy, EntryWithBrackets());
+        // the core has the brackets after the position (the broker's messages come in order)
+        TradingMarket.WaitFor(() => Core.Instance.Orders.Count(o => o.Symbol == symbol) == 2, "the entry's brackets");
+        var position = Core.Instance.Positions.Single(p => p.Symbol == symbol);
+        // the strategy's own check of the entry's fill runs 2 s after it
+        Thread.Sleep(3000);
+        Assert.Equal(TradingOperationResultStatus.Failure, Core.Instance.ClosePosition(position).Status);
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(TradingMarket.Request(symbol, Side.Buy, OrderType.Market, 1)).Status);
+
+        TradingMarket.WaitFor(() =>
+        {
+            var orders = TradingMarket.Vendor.WorkingOrders(symbol.Id);
+            return orders.Length == 2 && orders.All(o => o.TotalQuantity == 2);
+        }, "the SL and TP grown to the whole position");
+
+        strategy.Cancel();
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)));
+    }
 }

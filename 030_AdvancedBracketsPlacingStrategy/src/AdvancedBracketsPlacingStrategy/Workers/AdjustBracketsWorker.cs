@@ -568,6 +568,16 @@ namespace AdvancedBracketsPlacingStrategy.Workers
 
         private void ConnectionOnNewPerformedRequest(object sender, PerformedRequestEventArgs e)
         {
+            if (isPositionClosingRequested && e.RequestParameters is ClosePositionRequestParameters)
+            {
+                isPositionClosingRequested = false;
+                if (currentPosition != null)
+                {
+                    CoreOnPositionAdded(currentPosition);
+                }
+                return;
+            }
+
             if (!TryGetRequestParameters(e.RequestParameters, out var requestParameters))
             {
                 return;
@@ -820,12 +830,12 @@ namespace AdvancedBracketsPlacingStrategy.Workers
 
             var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(5));
 
-            // This polls every 100 ms for up to 5 seconds. The loop continues only while the stop
-            // is missing and fewer takes than ids were found; if either one is satisfied, polling
-            // stops. Takes are appended on every pass without clearing, so the count can reach the
-            // id count through repeats.
+            // This polls every 100 ms for up to 5 seconds. The loop continues while the stop
+            // is missing or fewer takes than ids were found; polling stops once both are found.
+            // Takes are collected afresh on every pass.
             do
             {
+                takes.Clear();
                 foreach (var takeId in takesIds)
                 {
                     var orderById = Core.Instance.GetOrderById(takeId, currentPosition.ConnectionId);
@@ -842,7 +852,7 @@ namespace AdvancedBracketsPlacingStrategy.Workers
                 // logs it there; a Task.Run call from a reversal does not catch it.
                 Task.Delay(100, welvanix.Token).Wait(welvanix.Token);
             }
-            while (stopLoss == null && takes.Count < takesIds.Count && !welvanix.IsCancellationRequested);
+            while ((stopLoss == null || takes.Count < takesIds.Count) && !welvanix.IsCancellationRequested);
 
             // Linking is skipped unless the stop's total quantity equals the sum of the takes'
             // totals, or if all orders already share the stop's non-empty group id. Example: a
