@@ -36,6 +36,10 @@ namespace AggregatorHeikenAshi
         /// returns nothing new.
         /// </summary>
         IHistoryItem _lastItem;
+        /// <summary>
+        /// True while a bar other than the last one of an aggregated history is being converted.
+        /// </summary>
+        bool _isHistoryBar;
 
 
         public static HistoryAggregation GetInfo()
@@ -206,7 +210,9 @@ namespace AggregatorHeikenAshi
                         {
                             _prevItem = _item;
                         }
+                        _isHistoryBar = i < inputHistory.Count - 1;
                         HistoryProcessor_NewHistoryItem(bar);
+                        _isHistoryBar = false;
                         // A smoothed candle is emitted only once both smoothers return one, so the
                         // first bars of history produce no output.
                         if (Smoothing)
@@ -389,7 +395,7 @@ namespace AggregatorHeikenAshi
             _item.TicksRight = item.TicksRight;
             // Heiken Ashi close is the OHLC mean, e.g. O=10, H=14, L=8, C=12 gives 11, unless the
             // last bar is set to show the live price.
-            _item.Close = SetCloseToCurrentPriceForLastBar ? item.Close : (item.Open + item.High + item.Low + item.Close) / 4;
+            _item.Close = SetCloseToCurrentPriceForLastBar && !_isHistoryBar ? item.Close : (item.Open + item.High + item.Low + item.Close) / 4;
 
             if (_prevItem != null)
             {
