@@ -176,7 +176,7 @@ public sealed class HistoryProcessorDeltaBars : HistoryProcessor
 
         double price = last.Price;
         double volume = last.Size;
-        double volume2 = last.Size;
+        double volume2 = last.OpenInterest;
         double volume3 = last.QuoteAssetVolume;
         AggressorFlag flag = last.AggressorFlag;
         TickDirection direction = last.TickDirection;
@@ -208,7 +208,7 @@ public sealed class HistoryProcessorDeltaBars : HistoryProcessor
 
         // Shows the delta still missing before the bar closes, not a time. For example, _value
         // 1000 and _delta 700 give 300.
-        return (_value - _delta).ToString(a.ah.납());
+        return (_value - Math.Abs(_delta)).ToString(a.ah.납());
     }
 
     /// <summary>
