@@ -6,7 +6,7 @@ public class DomProcessorTests
 {
     private static readonly DateTime T0 = new(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc);
 
-    private static List<HistoryItemDom> Run(HistoryAggregation aggregation, params Level2Quote[] quotes)
+    private static List<HistoryItemDom> Run(HistoryAggregation aggregation, params MessageQuote[] quotes)
     {
         var processor = Core.Instance.HistoryAggregations.CreateHistoryProcessor(new HistoryRequestParameters { Aggregation = aggregation });
         var items = new List<HistoryItemDom>();
@@ -18,6 +18,8 @@ public class DomProcessorTests
 
     private static Level2Quote Bid(string id, double price, double size, double seconds) =>
         new(QuotePriceType.Bid, "S", id, price, size, T0.AddSeconds(seconds));
+
+    private static DOMQuote Book(double seconds, params Level2Quote[] bids) => new("S", T0.AddSeconds(seconds)) { Bids = bids.ToList() };
 
     [Fact]
     public void AggregatedBookOfOneSecondMergesEqualPricesAndKeepsTheLimit()
@@ -44,4 +46,13 @@ public class DomProcessorTests
         Assert.Equal(new[] { "b1", "b2" }, items[0].Bids.Select(l => l.Id));
         Assert.Equal(new[] { "b2", "b3" }, items[1].Bids.Select(l => l.Id));
     }
+
+    [Fact]
+    public void BookByTimeKeepsAnEmittedFullBookWhenALevelChangesAfterIt()
+    {
+        var items = Run(new HistoryAggregationDomByTime(Period.SECOND1), Book(0, Bid("b1", 100, 1, 0)), Bid("b1", 100, 5, 0.5));
+
+        Assert.Equal(new[] { 1.0 }, items.Single().Bids.Select(l => l.Size));
+    }
+
 }

@@ -192,7 +192,8 @@ public sealed class HistoryProcessorDomByTime : HistoryProcessor {
         if (((HistoryItem) domItem).TicksLeft - this.lastEmitTime.Ticks < this.period.Ticks)
             return (HistoryItemDom) null;
         this.lastEmitTime = ((HistoryItem) domItem).TimeLeft;
-        return this.currentDom;
+        this.currentDom = new HistoryItemDom(domItem);
+        return domItem;
     }
 }
 }
