@@ -55,4 +55,12 @@ public class DomProcessorTests
         Assert.Equal(new[] { 1.0 }, items.Single().Bids.Select(l => l.Size));
     }
 
+    [Fact]
+    public void BookByUpdatesCountKeepsAnEmittedFullBookWhenALevelChangesAfterIt()
+    {
+        var items = Run(new HistoryAggregationDomByUpdatesCount(2),
+            Book(0, Bid("b1", 100, 1, 0)), Book(1, Bid("b1", 100, 2, 1)), Bid("b1", 100, 5, 2));
+
+        Assert.Equal(new[] { 2.0 }, items.Single().Bids.Select(l => l.Size));
+    }
 }

@@ -200,7 +200,7 @@ namespace HistoryProcessorDomByUpdatesCount
             if (this.updatesCount < this.updatesPerItem)
                 return (HistoryItemDom)null;
             this.updatesCount = 0;
-            return this.currentDom;
+            return new HistoryItemDom(this.currentDom);
         }
     }
 }
