@@ -256,7 +256,7 @@ namespace HistoryProcessorPointsAndFigures
             if (this._aggregation.Style == PointsAndFiguresStyle.Close)
             {
                 if (!item.TryGetPriceData(this._symbol, this._historyType, out var priceData))
-                    return null;
+                    return results;
 
                 var result = this.ProcessPrice((HistoryProcessorContainer.Core.CustomPriceData)priceData);
                 results.Add(result);
@@ -264,7 +264,7 @@ namespace HistoryProcessorPointsAndFigures
             else
             {
                 if (!item.TryGetPriceData(this._symbol, this._historyType, out var priceData))
-                    return null;
+                    return results;
 
                 // If high equals low, the item is a single price and is processed once.
                 if (priceData.High == priceData.Low)
@@ -410,7 +410,8 @@ namespace HistoryProcessorPointsAndFigures
                         this._currentBar.TicksRight = Math.Max(this._currentBar.TicksLeft + 1, price.TicksRight);
                         // Measured from Open, since an empty column has no height yet.
                         this._currentBar.Close = this._symbol.CalculatePrice(this._currentBar.Open, reversalSign * (int)ticks / this._aggregation.BoxSize * this._aggregation.BoxSize);
-                        this._currentBar.High = this._currentBar.Close;
+                        this._currentBar.Low = Math.Min(this._currentBar.Open, this._currentBar.Close);
+                        this._currentBar.High = Math.Max(this._currentBar.Open, this._currentBar.Close);
                         this._currentBar.SetData(a.ah.낸(), true);
                         this._currentBar.SetData(a.ah.낺(), this._direction == 냭.냭냿.낞냧 ? a.ah.낚() : a.ah.냸());
 
