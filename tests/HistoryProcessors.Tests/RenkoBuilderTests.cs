@@ -28,4 +28,28 @@ public class RenkoBuilderTests
         // Bricks of 2: up at 103, 104 and 106; a reversal needs a close 2 below the last body (101), then 100 closes one more.
         Assert.Equal(new[] { (100.0, 102.0), (102.0, 104.0), (104.0, 106.0), (104.0, 102.0), (102.0, 100.0) }, bricks);
     }
+
+    [Fact]
+    public void LiveBrickOfARisingHighLowBarClosesAtItsHigh()
+    {
+        var parameters = new HistoryRequestParameters
+        {
+            Symbol = TestSymbols.WithTickSize(1),
+            Aggregation = new HistoryAggregationRenko(Period.MIN1, HistoryType.Last, 2, RenkoStyle.LowToHigh, 100, 100, false, false)
+        };
+        var builder = 냭.냭낳.Create(parameters);
+        builder.IsSessionStartedFunc = (_, _) => false;
+
+        var t0 = new DateTime(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc).Ticks;
+        HistoryItemBar Bar(int minute, double high, double low) => new()
+        {
+            TicksLeft = t0 + minute * TimeSpan.TicksPerMinute, TicksRight = t0 + (minute + 1) * TimeSpan.TicksPerMinute - 1,
+            Open = low, High = high, Low = low, Close = high, Volume = 1
+        };
+        builder.낿(new List<IHistoryItem> { Bar(0, 100, 100), Bar(1, 100, 100) }, 100);
+
+        // The bar's midpoint rose, so its low is tested before its high and the high is the latest price.
+        var brick = (HistoryItemBar)builder.낿(Bar(2, 101, 100));
+        Assert.Equal((100.0, 101.0), (brick.Open, brick.Close));
+    }
 }

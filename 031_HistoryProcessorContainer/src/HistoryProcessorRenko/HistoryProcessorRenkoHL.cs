@@ -202,7 +202,7 @@ namespace HistoryProcessorRenko
 
             // Same midpoint rule as BuildHistory picks which extreme stands for the live price.
             int sideCondition = (high + low > pHigh + pLow) ? 1 : 2;
-            var price = sideCondition == 1 ? low : high;
+            var price = sideCondition == 1 ? high : low;
 
             var maxPrice = Math.Max(_baseItemBar.Open, _baseItemBar.Close);
             var minPrice = Math.Min(_baseItemBar.Open, _baseItemBar.Close);
