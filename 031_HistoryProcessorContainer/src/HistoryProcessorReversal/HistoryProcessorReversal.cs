@@ -271,9 +271,9 @@ public class HistoryProcessorReversal : HistoryProcessor
                 switch (barsUpdateMode)
                 {
                     case EBarState.NoBrokenBarState:
-                        // A price at least reversalStep ticks above the Low closes the bar and is
-                        // treated as a break of the down side.
-                        if (symbol.CalculateTicks(currentBar.Low, lastPrice) >= reversalStep)
+                        // On a falling bar, a price at least reversalStep ticks above the Low closes
+                        // the bar and is treated as a break of the down side.
+                        if (currentBar.Close < currentBar.Open && symbol.CalculateTicks(currentBar.Low, lastPrice) >= reversalStep)
                         {
                             result = currentBar;
                             currentBar = null;
@@ -281,7 +281,7 @@ public class HistoryProcessorReversal : HistoryProcessor
                         }
                         else
                         {
-                            if (symbol.CalculateTicks(lastPrice, currentBar.High) >= reversalStep)
+                            if (currentBar.Close >= currentBar.Open && symbol.CalculateTicks(lastPrice, currentBar.High) >= reversalStep)
                             {
                                 result = currentBar;
                                 currentBar = null;
