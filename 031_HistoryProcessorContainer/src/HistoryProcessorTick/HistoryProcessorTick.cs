@@ -71,8 +71,8 @@ namespace HistoryProcessorTick
         }
 
         /// <summary>
-        /// Seed for tick-direction comparison; updated only from stored history here, so live items
-        /// compare against the last stored item.
+        /// Seed for tick-direction comparison; set from stored history, then updated with each live
+        /// item, so live items compare against the previous item.
         /// </summary>
         private IHistoryItem lastItem;
 
@@ -175,6 +175,8 @@ namespace HistoryProcessorTick
 
             if (newHistoryItem != null)
             {
+                lastItem = newHistoryItem;
+
                 OnNewHistoryItem(new HistoryEventArgs
                 {
                     HistoryItem = newHistoryItem
