@@ -300,8 +300,8 @@ namespace HistoryProcessorTickBars
         }
 
         /// <summary>
-        /// Merges stored bars in order; a bar is emitted once its tick sum equals the target
-        /// exactly, and the unfinished remainder is appended at the end.
+        /// Merges stored bars in order; a bar is emitted once its tick sum reaches or passes the
+        /// target, and the unfinished remainder is appended at the end.
         /// </summary>
         private IList<IHistoryItem> RegroupTickBars(IList<IHistoryItem> history, CancellationToken cancellationToken)
         {
@@ -354,9 +354,9 @@ namespace HistoryProcessorTickBars
                     }
                 }
 
-                // Equality only: if summed ticks jump past the target, for example 4+4 toward 6,
-                // the bar never closes here and keeps growing.
-                if (currentBar.Ticks == ticksCount)
+                // The bar closes once summed ticks reach or pass the target, for example 4+4
+                // toward 6 closes at 8.
+                if (currentBar.Ticks >= ticksCount)
                 {
                     result.Add(currentBar);
                     currentBar = null;
