@@ -1199,7 +1199,7 @@ namespace WPFChromiumCreator
 			{
 				return result;
 			}
-			System.Drawing.Rectangle controlPanelBounds = ControlPanelWindow.Bounds;
+			System.Drawing.Rectangle controlPanelBounds = new System.Drawing.Rectangle(System.Drawing.Point.Empty, ControlPanelWindow.Size);
 			// A minimized control panel reports its minimized bounds, so the last normal bounds
 			// are used. This keeps the reserved height stable.
 			if (ControlPanelWindow.WindowState == WindowState.Minimized)
