@@ -281,6 +281,7 @@ namespace WPFChromiumCreator
             if (htmlPath.StartsWith("http"))
             {
                 isBrowserReady = false;
+                inputJSBufferedProcessor.Stop();
                 this.Load(htmlPath);
                 return;
             }
@@ -361,6 +362,7 @@ namespace WPFChromiumCreator
             if (IsBrowserInitialized && currentHTML != null)
             {
                 isBrowserReady = false;
+                inputJSBufferedProcessor.Stop();
 
                 // Makes the next FrameLoadEnd raise LoadHTMLFinished.
                 loadHTMLWasRequested = true;
