@@ -214,9 +214,9 @@ namespace WPFCreator
             // presentation source; the min sizes and edge distance then share the units of the
             // measured rectangles.
             scaleMatrix = PresentationSource.FromVisual(this).CompositionTarget.TransformToDevice;
-            MIN_WIDTH *= scaleMatrix.M11;
-            MIN_HEIGHT *= scaleMatrix.M22;
-            EDGE_OFFSET *= scaleMatrix.M11;
+            MIN_WIDTH = 20 * scaleMatrix.M11;
+            MIN_HEIGHT = 20 * scaleMatrix.M22;
+            EDGE_OFFSET = 3 * scaleMatrix.M11;
             mainGridRect = GetAbsolutePlacement(this, scaleMatrix, mainGrid);
 
             controlsAttached = true;
