@@ -67,7 +67,17 @@ internal sealed class CustomMenuHandler : IContextMenuHandler
         // valid for this callback.
         var editState = parameters.EditStateFlags;
 
-        ctrl.Dispatcher.Invoke(() => CreateDefaultTextMenu(ctrl, editState));
+        ctrl.Dispatcher.Invoke(() =>
+        {
+            CreateDefaultTextMenu(ctrl, editState);
+            ctrl.ContextMenu.Closed += (s, e) =>
+            {
+                using (callback)
+                {
+                    callback.Cancel();
+                }
+            };
+        });
         return true;
     }
 
