@@ -149,6 +149,8 @@ namespace WPFCreator
         public void RenderImage(nint imageDescriptor)
         {
             var bitmap = ToBitmapSource(imageDescriptor);
+            if (bitmap == null)
+                return;
             bitmap.Freeze();
             base.Dispatcher.BeginInvoke(new Action(() => { SetBitmapSource(bitmap); }));
         }
