@@ -181,7 +181,7 @@ public class WPFLayout : BindableEntity, INativeLayout
             // or restored.
             binding.Bindings.Add(new System.Windows.Data.Binding("WindowState") { Source = parent });
             binding.Converter = new WidthHeightToMarginConverter(parent) 
-                                { MarginRelative = values, MarginNonClient = fixedValues };
+                                { MarginRelative = values, MarginNonClient = fixedValues ?? new NativeThickness(0) };
             control.SetBinding(FrameworkElement.MarginProperty, binding);
         }
 
@@ -194,7 +194,7 @@ public class WPFLayout : BindableEntity, INativeLayout
             {
                 this.parent = parent;
                 // Defaults to zero, but the initializer in SetRelativeMarginType replaces it with
-                // the value passed in, which may be null.
+                // the value passed in, or zero when none is given.
                 this.MarginNonClient = new NativeThickness(0);
             }
 
