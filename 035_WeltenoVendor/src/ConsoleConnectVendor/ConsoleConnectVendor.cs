@@ -338,7 +338,7 @@ namespace ConsoleConnectVendor
                     }
 
                     //Wait stop command response
-                    while (this.consoleSocketStream.State != StreamState.Connected)
+                    while (this.consoleSocketStream.State == StreamState.Connected)
                     {
                         Thread.Sleep(500);
                     }
