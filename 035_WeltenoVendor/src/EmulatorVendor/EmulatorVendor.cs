@@ -130,10 +130,14 @@ namespace EmulatorVendor
             // The lock objects live in a plain dictionary because they are used with lock, and
             // there is no good way to lock a ConcurrentDictionary. Requests for different symbols
             // hold different locks, so they can load history at the same time.
-            if (!this.historyRequestSyncObjects.TryGetValue(symbol, out var historyRequestSyncObject))
+            object? historyRequestSyncObject;
+            lock (this.historyRequestSyncObjects)
             {
-                historyRequestSyncObject = new object();
-                this.historyRequestSyncObjects[symbol] = historyRequestSyncObject;
+                if (!this.historyRequestSyncObjects.TryGetValue(symbol, out historyRequestSyncObject))
+                {
+                    historyRequestSyncObject = new object();
+                    this.historyRequestSyncObjects[symbol] = historyRequestSyncObject;
+                }
             }
 
             lock (historyRequestSyncObject)
@@ -148,9 +152,13 @@ namespace EmulatorVendor
                 // before anything is loaded. It runs inside the symbol lock, so other requests for
                 // that symbol wait until it finishes. The set is never cleared, so each symbol is
                 // generated only once per vendor instance.
-                if (!this.preprocessedHistoryForInstrument.Contains(symbol))
+                bool needsGeneration;
+                lock (this.preprocessedHistoryForInstrument)
                 {
-                    this.preprocessedHistoryForInstrument.Add(symbol);
+                    needsGeneration = this.preprocessedHistoryForInstrument.Add(symbol);
+                }
+                if (needsGeneration)
+                {
                     this.GenerateSyncHistory(requestParameters);
                 }
 
