@@ -131,8 +131,8 @@ internal class RandomHistoryGenerator
 
 		double currYDebt = 0.0;
 		int currIteration = 0;
-		// Below 100 first-half points this is zero, so the pull is applied on every step.
-		int maxDebtCount = toStartIteration / DEBT_MAX_COUNT_KOEF;
+		// Below 200 first-half points this is one, so the pull is applied on every other step.
+		int maxDebtCount = Math.Max( 1, toStartIteration / DEBT_MAX_COUNT_KOEF );
 
 		for( int j = toStartIteration; j < xs.Count; j++ )
 		{
@@ -146,14 +146,16 @@ internal class RandomHistoryGenerator
 			{
 				if( currIteration < maxDebtCount )
 				{
-					// Collects the gap between the needed step and the random one; subtracting it
+					// Collects the gap between the needed step and the random one; adding it
 					// later pulls the path toward EndPoint.Y.
 					currYDebt += basePriceHalfStep - randomValue;
 					currIteration++;
 				}
 				else
 				{
-					basePriceFromStart -= currYDebt;
+					// The step that applies the pull keeps to the needed step as well, so every
+					// step of the second half moves the path toward EndPoint.Y.
+					basePriceFromStart += currYDebt + basePriceHalfStep - randomValue;
 					currYDebt = 0;
 					currIteration = 0;
 				}
