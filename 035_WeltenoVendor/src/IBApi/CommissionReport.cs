@@ -59,7 +59,7 @@ namespace IBApi
             if (ReferenceEquals(this, p_other))
                 return true;
 
-            retValue = ExecId.Equals(other.ExecId, StringComparison.Ordinal);
+            retValue = string.Equals(ExecId, other.ExecId, StringComparison.Ordinal);
 
             return retValue;
         }
@@ -69,11 +69,6 @@ namespace IBApi
         {
             int hashCode = 662669467;
             hashCode *= -1521134295 + EqualityComparer<string>.Default.GetHashCode(ExecId);
-            hashCode *= -1521134295 + Commission.GetHashCode();
-            hashCode *= -1521134295 + EqualityComparer<string>.Default.GetHashCode(Currency);
-            hashCode *= -1521134295 + RealizedPNL.GetHashCode();
-            hashCode *= -1521134295 + Yield.GetHashCode();
-            hashCode *= -1521134295 + YieldRedemptionDate.GetHashCode();
             return hashCode;
         }
     }
