@@ -45,12 +45,12 @@ namespace InteractiveBrokersVendor
 
             // More than 35 timestamps left in the window means this would be the 36th send within
             // one second. Example: if the oldest is 0.8 s old, it is dropped and the thread waits
-            // 0.8 s.
+            // 0.2 s.
             if (sendedMessagesTime.Count > MAX_MESSAGE_PER_SECOND)
             {
                 Core.Instance.Loggers.Log("IBClient: maximum messages per second limit reached.", LoggingLevel.System);
                 var firstSendedRequestTime = sendedMessagesTime.Dequeue();
-                Task.Delay(startInterval - firstSendedRequestTime).Wait();
+                Task.Delay(TimeSpan.FromSeconds(1) - (startInterval - firstSendedRequestTime)).Wait();
             }
 
             // Only subscribe and cancel requests are sent; any other IBRequest still takes a slot
