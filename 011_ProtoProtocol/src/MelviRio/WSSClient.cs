@@ -170,8 +170,10 @@ namespace MelviRio
                 _wss.Closed -= Wss_OnClosed;
                 _wss.Error -= Wss_OnError;
                 // Handlers are detached first so a late close or error during shutdown does not
-                // reach this instance.
-                _wss.CloseAsync();
+                // reach this instance. Close, not CloseAsync: the library completes CloseAsync's task
+                // from each close path, and two at once (the server's close frame and the socket's end)
+                // set it twice, an unhandled exception that ends the process.
+                _wss.Close();
             }
         }
 
