@@ -230,26 +230,10 @@ internal sealed class HedgedBinding : Binding
 		{
 			value.UnrealizedPl ??= new PnL
 			{
-				GrossPnL = new PnLItem
-				{
-					Value = 0.0,
-					AssetID = _symbol.QuotingCurrencyAssetID
-				},
-				NetPnL = new PnLItem
-				{
-					Value = 0.0,
-					AssetID = _symbol.QuotingCurrencyAssetID
-				},
-				Fee = new PnLItem
-				{
-					Value = 0.0,
-					AssetID = _symbol.QuotingCurrencyAssetID
-				},
-				Swaps = new PnLItem
-				{
-					Value = 0.0,
-					AssetID = _symbol.QuotingCurrencyAssetID
-				}
+				GrossPnL = new PnLItem { Value = 0.0, AssetID = _symbol.QuotingCurrencyAssetID },
+				NetPnL = new PnLItem { Value = 0.0, AssetID = _symbol.QuotingCurrencyAssetID },
+				Fee = new PnLItem { Value = 0.0, AssetID = _symbol.QuotingCurrencyAssetID },
+				Swaps = new PnLItem { Value = 0.0, AssetID = _symbol.QuotingCurrencyAssetID },
 			};
 			value.UnrealizedPl.Swaps.Value += swap;
 		}

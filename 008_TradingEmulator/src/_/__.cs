@@ -262,26 +262,10 @@ internal sealed class 낒냣 : 낒낒
 
         this.state.UnrealizedPl ??= new PnL
         {
-            GrossPnL = new PnLItem
-            {
-                Value = 0,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
-            },
-            NetPnL = new PnLItem
-            {
-                Value = 0,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
-            },
-            Fee = new PnLItem
-            {
-                Value = 0,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
-            },
-            Swaps = new PnLItem
-            {
-                Value = 0,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
-            },
+            GrossPnL = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
+            NetPnL = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
+            Fee = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
+            Swaps = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
         };
 
         var prev = new PnL

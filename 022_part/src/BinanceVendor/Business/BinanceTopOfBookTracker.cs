@@ -128,10 +128,10 @@ namespace BinanceVendor.Business
                     var bestQuantity = best.Value;
 
                     // Every level of the update
-                    foreach (var first in levels)
+                    foreach (var level in levels)
                     {
-                        var price = first.Key;
-                        var quantity = first.Value;
+                        var price = level.Key;
+                        var quantity = level.Value;
 
                         // Each level is checked; any level that may move the best is reported.
                         if (bestPrice == price)
