@@ -36,7 +36,8 @@ public sealed class EmulatorTests
         Assert.Equal(TradingOperationResultStatus.Success, placed.Status);
         emulator.Book(asks: new[] { (100d, 2d), (101d, 5d) }, bids: new[] { (99d, 4d) });
 
-        Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Positions.Length == 1 && emulator.Account.Balance < 10000, "the position and the fees");
+        // both fills booked: the position of 2 from the first can be seen before the second's
+        Emulator.WaitFor(() => emulator.Connection.BusinessObjects.Positions is [{ Quantity: 3 }] && emulator.Account.Balance < 10000 - 3, "the position and the fees");
         var position = emulator.Connection.BusinessObjects.Positions.Single();
         Assert.Equal((Side.Buy, 3d), (position.Side, position.Quantity));
         Assert.Equal(100.333333, Math.Round(position.OpenPrice, 6));
