@@ -287,7 +287,7 @@ namespace MarketReplayVendor
 
             // If replay finished, the loop already waited for these saves; otherwise this waits
             // only when the user data folder was set.
-            if (!allHistoryProcessed && doNotInterruptDataSaving)
+            if ((!allHistoryProcessed || !buffer.IsEmpty) && doNotInterruptDataSaving)
             {
                 tradesCache?.WaitSaveAllData(CancellationToken.None);
                 ordersHistoryCache?.WaitSaveAllData(CancellationToken.None);
