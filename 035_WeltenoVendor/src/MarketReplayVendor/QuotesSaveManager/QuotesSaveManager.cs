@@ -49,6 +49,7 @@ namespace MarketReplayVendor.QuotesSaveManager
 			{
 				while (!token.IsCancellationRequested)
 				{
+					List<IHistoryItem> quotesToSave = new List<IHistoryItem>();
 					try
 					{
 						manualResetEventSlim.Wait(token);
@@ -57,9 +58,8 @@ namespace MarketReplayVendor.QuotesSaveManager
 
 
 						DateTime currentDatetime = default(DateTime);
-						List<IHistoryItem> quotesToSave = new List<IHistoryItem>();
 
-						while (quotesQueue.TryDequeue(out T quote))
+						foreach (T quote in quotesQueue.ToArray())
 						{
 							if (token.IsCancellationRequested)
 								return;
@@ -91,6 +91,12 @@ namespace MarketReplayVendor.QuotesSaveManager
 						// Errors are logged and the loop keeps going, and quotes already dequeued
 						// in a failed batch are not put back in the queue.
 						Core.Instance.Loggers.Log(exception, null, LoggingLevel.Error, null);
+					}
+					finally
+					{
+						// Processed quotes leave the queue only here, so they stay visible while being saved.
+						for (int i = 0; i < quotesToSave.Count; i++)
+							quotesQueue.TryDequeue(out _);
 					}
 				}
 			}, token, TaskCreationOptions.LongRunning, TaskScheduler.Default);
