@@ -196,6 +196,27 @@ public sealed class OandaVendorTests
     }
 
     [Fact]
+    public void ClosingPartOfAPositionLeavesTheRestOfItsTradeOpen()
+    {
+        // bought and closed at 2050.60, so the balance stays as it was
+        var account = fixture.Connection.BusinessObjects.Accounts.Single();
+        fixture.Server.PublishPrice("XAU_USD", DateTime.UtcNow, 2050.60, 100, 2050.60, 100);
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.PlaceOrder(new PlaceOrderRequestParameters
+        {
+            Symbol = fixture.Symbol("XAU_USD"), Account = account, Side = Side.Buy, OrderTypeId = OrderType.Market, Quantity = 5, TimeInForce = TimeInForce.GTC
+        }).Status);
+        OandaFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.Any(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 5), "the position");
+        var position = fixture.Connection.BusinessObjects.Positions.Single(p => p.Symbol.Id == "XAU_USD" && p.Quantity == 5);
+
+        var closed = Core.Instance.ClosePosition(new ClosePositionRequestParameters { Position = position, CloseQuantity = 2 });
+        Assert.True(closed.Status == TradingOperationResultStatus.Success, closed.Message);
+        Assert.Equal("3", (string)fixture.Server.OpenTrades(OandaFixture.AccountId).Single(t => (string)t["id"] == position.Id)["currentUnits"]);
+
+        Assert.Equal(TradingOperationResultStatus.Success, Core.Instance.ClosePosition(position).Status);
+        OandaFixture.WaitFor(() => fixture.Connection.BusinessObjects.Positions.All(p => p.Id != position.Id), "the rest to close");
+    }
+
+    [Fact]
     public void OnTheNettingAccountASellReducesTheLongsAndBooksTheirProfitOrLoss()
     {
         var account = fixture.Connection.BusinessObjects.Accounts.Single();
