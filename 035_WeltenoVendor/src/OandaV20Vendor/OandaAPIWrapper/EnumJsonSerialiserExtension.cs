@@ -18,7 +18,7 @@ namespace OandaV20Vendor.OandaAPIWrapper
             var type = enumObj.GetType();
             var test = type.GetMembers()
                                         .Select(x => new {Member = x, Attribute = x.GetCustomAttributes(typeof(EnumMemberAttribute), false).OfType<EnumMemberAttribute>().FirstOrDefault()})
-                                        .FirstOrDefault(x => x.Attribute?.Value == stringValue);
+                                        .FirstOrDefault(x => x.Attribute != null && x.Attribute.Value == stringValue);
 
             if (test != null)
                 enumObj= (Enum)Enum.Parse(type, test.Member.Name);
