@@ -75,7 +75,7 @@ namespace OandaV20Vendor.OandaAPIWrapper
         {
             var queryParams = new NameValueCollection();
             if (instrumentNames != null)
-                queryParams.Add("instruments", Uri.EscapeDataString(String.Join(",", instrumentNames)));
+                queryParams.Add("instruments", String.Join(",", instrumentNames));
 
             return MakeRequest<InstrumentsResponce>
             (
