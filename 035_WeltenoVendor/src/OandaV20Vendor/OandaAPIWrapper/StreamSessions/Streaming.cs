@@ -129,6 +129,12 @@ namespace OandaV20Vendor.OandaAPIWrapper.StreamSessions
                             return;
                         }
                     }
+
+                    if (!token.IsCancellationRequested)
+                    {
+                        this.SessionIsActive = false;
+                        SessionWasTermited?.Invoke();
+                    }
                 }
                 catch (Exception e)
                 {
