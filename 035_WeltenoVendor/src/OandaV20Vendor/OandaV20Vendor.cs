@@ -1216,7 +1216,7 @@ namespace OandaV20Vendor
                     if( trade != null)
                     {
                         order.PositionId = orderOanda.TradeID;
-                        order.TotalQuantity = Math.Abs(trade.CurrentUnits);
+                        order.TotalQuantity = Math.Abs(trade.CurrentUnits / instrument.MinimumTradeSize);
                         // A close order (TP, SL or trailing SL) works against its trade, so its
                         // side is the opposite of the trade's. For example, a trade of +1000 units
                         // gives a sell order.
