@@ -148,6 +148,34 @@ public sealed class ProjectXVendorTests
     }
 
     [Fact]
+    public void DepthKeepsComingAfterItsContractsQuotesAreUnsubscribed()
+    {
+        const string mes = "CON.F.US.MES.H25";
+        var symbol = fixture.Symbol(mes);
+        DOMQuote dom = null;
+        QuoteHandler onQuote = (_, _) => { };
+        Level2Handler onLevel2 = (_, _, d) => dom = d ?? dom;
+        symbol.NewQuote += onQuote;
+        symbol.NewLevel2 += onLevel2;
+        try
+        {
+            ProjectXFixture.WaitFor(() => fixture.Server.IsQuoteSubscribed(mes) && fixture.Server.IsDepthSubscribed(mes), "the quote and depth subscriptions");
+            symbol.NewQuote -= onQuote;
+            ProjectXFixture.WaitFor(() => !fixture.Server.IsQuoteSubscribed(mes), "the quotes to be unsubscribed");
+            ProjectXFixture.WaitFor(() =>
+            {
+                fixture.Server.PublishDepth(mes, (1, 5002m, 3), (2, 5001.75m, 6));
+                return dom?.Asks.Any(a => a.Price == 5002) == true;
+            }, "the book");
+        }
+        finally
+        {
+            symbol.NewQuote -= onQuote;
+            symbol.NewLevel2 -= onLevel2;
+        }
+    }
+
+    [Fact]
     public void MinuteBarsLoadOldestFirst()
     {
         var bars = fixture.Symbol("CON.F.US.EP.H25").GetHistory(Period.MIN1, ProjectXFixture.Minute, ProjectXFixture.Minute.AddMinutes(2)).Cast<HistoryItemBar>().ToArray();

@@ -71,6 +71,7 @@ namespace ProjectXVendor.API.Clients
         private const string USER_DATA_RTD_CONNECTION_NAME = "UserDataHub";
 
         private readonly ConcurrentDictionary<string, ProjectXRTDSubscriber> subscribers;
+        private readonly ConcurrentDictionary<string, HashSet<ProjectXSubscribeType>> subscribedTypes = new ConcurrentDictionary<string, HashSet<ProjectXSubscribeType>>();
         private readonly List<int> subscribedAccounts;
 
         private readonly System.Timers.Timer pingPongTimer;
@@ -183,10 +184,16 @@ namespace ProjectXVendor.API.Clients
                 .AddNewtonsoftJsonProtocol()
                 .Build();
                 
-                // StartAsync is not awaited, so the method can return before the hub is connected.
-                // Subscribe calls made right after Connect can run against a hub that is still
-                // starting.
-                this.hubMarketDataConnection.StartAsync();
+                // StartAsync is waited on, so the hub is connected before the method returns.
+                // A start failure is reported through error.
+                try
+                {
+                    this.hubMarketDataConnection.StartAsync(token).GetAwaiter().GetResult();
+                }
+                catch (Exception ex)
+                {
+                    error = ex.Message;
+                }
 
                 this.SetupRTDEvents(MARKET_DATA_RTD_CONNECTION_NAME);
                 // Closure of the market data hub signals shutdown. No Closed handler is added to
@@ -210,7 +217,14 @@ namespace ProjectXVendor.API.Clients
                 .AddNewtonsoftJsonProtocol()
                 .Build();
                 
-                this.hubUserDataConnection.StartAsync();
+                try
+                {
+                    this.hubUserDataConnection.StartAsync(token).GetAwaiter().GetResult();
+                }
+                catch (Exception ex)
+                {
+                    error = ex.Message;
+                }
 
                 this.SetupRTDEvents(USER_DATA_RTD_CONNECTION_NAME);
             }
@@ -725,6 +739,10 @@ namespace ProjectXVendor.API.Clients
                 this.subscribers.TryAdd(contract.Id, new ProjectXRTDSubscriber(contract));
             }
 
+            var types = this.subscribedTypes.GetOrAdd(contract.Id, _ => new HashSet<ProjectXSubscribeType>());
+            lock (types)
+                types.Add(subscribeType);
+
             switch (subscribeType)
             {
                 case ProjectXSubscribeType.Quote:
@@ -743,10 +761,23 @@ namespace ProjectXVendor.API.Clients
 
         private void Unsubscribe(ProjectXContract contract, ProjectXSubscribeType subscribeType)
         {
-            // Removing any one type drops the whole contract entry, and a later unsubscribe of
-            // another type for the same contract returns before reaching the hub.
-            if (!this.subscribers.TryRemove(contract.Id, out _))
+            // The contract entry is dropped only once no subscribe type remains for it.
+            if (!this.subscribers.ContainsKey(contract.Id))
                 return;
+
+            var types = this.subscribedTypes.GetOrAdd(contract.Id, _ => new HashSet<ProjectXSubscribeType>());
+            bool removeEntry;
+            lock (types)
+            {
+                types.Remove(subscribeType);
+                removeEntry = types.Count == 0;
+            }
+
+            if (removeEntry)
+            {
+                this.subscribers.TryRemove(contract.Id, out _);
+                this.subscribedTypes.TryRemove(contract.Id, out _);
+            }
 
             switch (subscribeType)
             {
