@@ -83,6 +83,7 @@ namespace ProjectXVendor.API.RTD
                 {
                     this.QuoteItem.Bid = bid.Value;
                 }
+                this.QuoteItem.Time = time;
                 quote = this.QuoteItem;
             }
 
