@@ -142,8 +142,7 @@ namespace ProjectXVendor
                 var accounts = client.GetAccount(connectRequestParameters.CancellationToken, out error)
                     .Where(a => a.IsVisible);
 
-                // Only the account request error is checked; a failed account load fails the
-                // connection.
+                // A failed account load fails the connection.
                 if (!string.IsNullOrEmpty(error))
                 {
                     return ConnectionResult.CreateFail(error);
@@ -167,6 +166,8 @@ namespace ProjectXVendor
 
                     // getting open positions
                     var positions = this.client.GetOpenPositions(a.Id, connectRequestParameters.CancellationToken, out error);
+                    if (!string.IsNullOrEmpty(error))
+                        return ConnectionResult.CreateFail(error);
                     foreach (var p in positions)
                     {
                         if (!this.positionsCache.ContainsKey(p.Id.ToString()))
@@ -177,6 +178,8 @@ namespace ProjectXVendor
 
                     // getting open orders
                     var orders = this.client.GetOpenOrders(a.Id, connectRequestParameters.CancellationToken, out error);
+                    if (!string.IsNullOrEmpty(error))
+                        return ConnectionResult.CreateFail(error);
                     foreach (var o in orders)
                     {
                         if (!this.ordersCache.ContainsKey(o.Id.ToString()))
@@ -649,7 +652,7 @@ namespace ProjectXVendor
 
                 // The trail price is the opposite-side quote shifted by the offset in ticks, e.g.
                 // ask 100.00, offset 4, tick 0.25 gives 101.00.
-                request.TrailPrice = (parameters.Side == Side.Buy ? parameters.Symbol.Ask : parameters.Symbol.Bid) + parameters.TrailOffset * parameters.Symbol.TickSize;
+                request.TrailPrice = parameters.Side == Side.Buy ? parameters.Symbol.Ask + parameters.TrailOffset * parameters.Symbol.TickSize : parameters.Symbol.Bid - parameters.TrailOffset * parameters.Symbol.TickSize;
             }
 
             o = this.client.PlaceOrder(request, parameters.CancellationToken);
@@ -736,7 +739,7 @@ namespace ProjectXVendor
                 if (parameters.TrailOffset.IsNanOrDefault())
                     return result;
 
-                request.TrailPrice = (parameters.Side == Side.Buy ? parameters.Symbol.Ask : parameters.Symbol.Bid) + parameters.TrailOffset * parameters.Symbol.TickSize;
+                request.TrailPrice = parameters.Side == Side.Buy ? parameters.Symbol.Ask + parameters.TrailOffset * parameters.Symbol.TickSize : parameters.Symbol.Bid - parameters.TrailOffset * parameters.Symbol.TickSize;
             }
 
             o = this.client.ModifyOrder(request, parameters.CancellationToken);
@@ -910,6 +913,9 @@ namespace ProjectXVendor
 
                 foreach (var o in orders)
                 {
+                    if (o.ContractId != contract.Id)
+                        continue;
+
                     var row = new ReportRow();
                     row.AddCell(o.AccountId, null);
                     row.AddCell(o.ContractId, null);
