@@ -248,6 +248,7 @@ namespace QUAREVIAVendor
                         // Fill quantity accumulates across this order's transactions. Each emitted
                         // message shows the running total at that transaction.
                         double fillQuantity = 0;
+                        MessageOrderHistory previousOrderMessage = null;
 
                         foreach (var transactionMsg in order.TransactionStatuses)
                         {
@@ -312,9 +313,9 @@ namespace QUAREVIAVendor
                                 message.AverageFillPrice = transactionMsg.ScaledFillPrice * contractMetadata.CorrectPriceScale;
 
                             // The Prev* fields describe the order as it was before this
-                            // transaction. They are written onto the last message already added,
+                            // transaction. They are written onto this order's previous message,
                             // which is taken as the earlier state.
-                            var previousMessage = openOrders.LastOrDefault();
+                            var previousMessage = previousOrderMessage;
                             bool previousMessageIsnotNull = previousMessage != null;
                             if (transactionMsg.PrevOrderQty != null & previousMessageIsnotNull)
                                 previousMessage.TotalQuantity = transactionMsg.PrevOrderQty.ToDouble();
@@ -329,11 +330,12 @@ namespace QUAREVIAVendor
                             if (transactionMsg.ShouldSerializePrevGoodThruDate() & previousMessageIsnotNull)
                                 previousMessage.ExpirationTime = baseTime.AddMilliseconds(transactionMsg.PrevGoodThruDate);
 
+                            previousOrderMessage = message;
+
                             // check date in range
                             if (message.LastUpdateTime <= parameters.From) continue;
                             // Both range bounds are exclusive here, unlike the inclusive filter in
-                            // GetTrades. A skipped message is not added, so it never receives
-                            // Prev* values.
+                            // GetTrades. A skipped message is not added to the result.
                             if (message.LastUpdateTime >= parameters.To) continue;
                             
                             openOrders.Add(message);
