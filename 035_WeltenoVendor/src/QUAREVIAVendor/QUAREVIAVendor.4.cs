@@ -10,6 +10,8 @@ namespace QUAREVIAVendor
 
     public sealed partial class QUAREVIAVendor : Vendor
     {
+        private readonly Dictionary<string, (double ProfitLoss, double Ote)> accountSummaryPnLParts = new();
+
         /// <summary>
         /// Applies one broker account summary to the cached account and publishes a fresh copy.
         /// Fields the broker did not send leave the cached values untouched and add no info item.
@@ -124,24 +126,32 @@ namespace QUAREVIAVendor
                 });
             // Total PnL is rebuilt whenever either part arrives, using the last value seen for the
             // part that is missing. For example, a summary with only OTE = 50 after an earlier
-            // profit/loss of 120 gives a total of 170. The stored values live on the vendor, not
-            // on the account, so with several accounts one account's earlier figure is combined
-            // with another's new one. They stay at zero until the first value arrives.
+            // profit/loss of 120 gives a total of 170. The stored values are kept per account, so
+            // one account's figures are never combined with another's. They stay at zero until
+            // the first value arrives.
             if (accountSummaryStatus.ShouldSerializeProfitLoss() || accountSummaryStatus.ShouldSerializeOte())
             {
                 // These stored values must be updated before the total is computed, or the total
                 // would lag one message behind.
+                this.accountSummaryPnLParts.TryGetValue(cachedMessageAccount.AccountId, out var pnlParts);
                 if (accountSummaryStatus.ShouldSerializeProfitLoss())
+                {
                     this.prevAccountSummaryStatusProfitLoss = accountSummaryStatus.ProfitLoss;
+                    pnlParts.ProfitLoss = accountSummaryStatus.ProfitLoss;
+                }
                 if (accountSummaryStatus.ShouldSerializeOte())
+                {
                     this.prevAccountSummaryStatusOte = accountSummaryStatus.Ote;
+                    pnlParts.Ote = accountSummaryStatus.Ote;
+                }
+                this.accountSummaryPnLParts[cachedMessageAccount.AccountId] = pnlParts;
                 accountMessage.AccountAdditionalInfo.Add(new AdditionalInfoItem()
                 {
                     GroupInfo = KEY_GENERAL_GROUP,
                     Id = "TotalPnL",
                     NameKey = loc.key("Total PnL"),
                     DataType = ComparingType.DOUBLE,
-                    Value = (this.prevAccountSummaryStatusProfitLoss + this.prevAccountSummaryStatusOte),
+                    Value = (pnlParts.ProfitLoss + pnlParts.Ote),
                     SortIndex = 2035,
                     FormatingType = AdditionalInfoItemFormatingType.Money
                 });
