@@ -236,10 +236,10 @@ namespace QUAREVIAVendor
                     // A quote or depth subscription already delivers trades, so a trades-only
                     // request would lower the contract's level.
                     if (this.subscribeQ1SymbolIdsByContract.ContainsKey(key: contract.ContractId))
-                        return;
+                        break;
 
                     if (this.subscribeQ2SymbolIdsByContract.ContainsKey(key: contract.ContractId))
-                        return;
+                        break;
 
                     level = MarketDataSubscription.Level.LevelTrades;
                     break;
@@ -340,11 +340,11 @@ namespace QUAREVIAVendor
 			// contract's market data.
 			MarketDataSubscription.Level level;
 
-			// Unlike subscribing, the quote level chosen here omits volumes.
+			// As when subscribing, the quote level chosen here includes volumes.
 			if (subscribeQ2SymbolIdsByContract.ContainsKey(key: contract.ContractId))
 				level = enableMbo ? MarketDataSubscription.Level.LevelMbocWithTacv : MarketDataSubscription.Level.LevelBook;
 			else if (subscribeQ1SymbolIdsByContract.ContainsKey(key: contract.ContractId))
-				level = MarketDataSubscription.Level.LevelTradesBba;
+				level = MarketDataSubscription.Level.LevelTradesBbaVolumes;
 			else if (subscribeQ3SymbolIdsByContract.ContainsKey(key: contract.ContractId))
 				level = MarketDataSubscription.Level.LevelTrades;
 			else 
