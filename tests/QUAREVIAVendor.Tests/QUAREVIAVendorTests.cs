@@ -67,6 +67,26 @@ public class QUAREVIAVendorTests : IClassFixture<QUAREVIAFixture>
     }
 
     [Fact]
+    public void CachedSymbolFilesLoadWhenNoUpdatesHostAnswers()
+    {
+        var connectionId = "test-" + Guid.NewGuid().ToString("N");
+        new SymbolSearchFtpFileWrapper().Connect(new[] { "XCME" }, connectionId, null, CancellationToken.None);
+
+        var offline = new SymbolSearchFtpFileWrapper();
+        var url = SymbolSearchFtpFileWrapper.UpdatesHostUrl;
+        SymbolSearchFtpFileWrapper.UpdatesHostUrl = "http://127.0.0.1:1";
+        try
+        {
+            offline.Connect(new[] { "XCME" }, connectionId, null, CancellationToken.None);
+        }
+        finally
+        {
+            SymbolSearchFtpFileWrapper.UpdatesHostUrl = url;
+        }
+        Assert.NotEmpty(offline.SymbolSearchInfos);
+    }
+
+    [Fact]
     public void SubscribedSymbolGetsBidAskAndTrades()
     {
         var (vendor, messages) = fixture.LoggedOn();

@@ -255,8 +255,8 @@ namespace QUAREVIAVendor
                 {
                     using var response = httpClient.GetAsync($"{host}/misc/quarevia/symbols_v2/", cancellationToken).Result;
                     serverFilesList = response.Content.ReadFromJsonAsync<ServerFileInfoItem[]>(cancellationToken).Result;
-                    // If every host fails, this stays empty and the listing stays empty, so the
-                    // deletion step below removes all cached files.
+                    // If every host fails, no host is chosen and the sync stops below, so the
+                    // cached files are kept as they are.
                     urlToDownloadFiles = host;
                     break;
                 }
@@ -266,7 +266,7 @@ namespace QUAREVIAVendor
                 }
 
             }
-            if (cancellationToken.IsCancellationRequested)
+            if (cancellationToken.IsCancellationRequested || string.IsNullOrEmpty(urlToDownloadFiles))
                 return;
 
             try
