@@ -272,11 +272,11 @@ public sealed class TradingSimulatorVendor : TradeServerEmulatorVendorExternalQu
 
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters orderRequest)
     {
-        // Crypto accounts skip the check. Otherwise the order is refused only when the symbol's
-        // quote currency compares greater (result 1) than the account currency, and a refusal
+        // Crypto accounts skip the check. Otherwise the order is refused when the symbol's
+        // quote currency differs from the account currency, and a refusal
         // ticket is also pushed so the terminal shows the reason.
         if (orderRequest.Account is not CryptoAccount
-            && orderRequest.Symbol.QuotingCurrency.CompareTo(orderRequest.Account.AccountCurrency) == 1)
+            && orderRequest.Symbol.QuotingCurrency.CompareTo(orderRequest.Account.AccountCurrency) != 0)
         {
             var errorResult =
                 TradingOperationResult.CreateError(orderRequest.RequestId, "Account is not allowed for selected symbol");
