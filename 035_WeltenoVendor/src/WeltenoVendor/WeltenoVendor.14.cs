@@ -247,9 +247,9 @@ namespace WeltenoVendor
                     }
                     break;
                 case OrderStatus.Refused:
-                    // A failed modify or a failed link leaves the original order working, so only
+                    // A failed modify, cancel or link leaves the original order working, so only
                     // other failures close it.
-                    if (obj.Status != Constants.LINE_STATUS_MODIFY_FAILED && obj.Status != LINK_ORDERS_FAILED)
+                    if (obj.Status != Constants.LINE_STATUS_MODIFY_FAILED && obj.Status != Constants.LINE_STATUS_CANCEL_FAILED && obj.Status != LINK_ORDERS_FAILED)
                     {
                         this.RemoveORder(obj);
                     }
