@@ -318,7 +318,7 @@ namespace WeltenoVendor
                 // Bracket data reaches the terminal only after a line update has cached the order.
                 // A bracket that arrives first is kept, and ProcessLineInfo picks it up when that
                 // line update comes in.
-                ProcessLineInfo(curLineInfo, obj);
+                ProcessLineInfo(curLineInfo, bracketInfoCache[obj.OrderNum]);
             }
         }
 
