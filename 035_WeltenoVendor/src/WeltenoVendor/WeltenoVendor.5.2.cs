@@ -85,7 +85,7 @@ namespace WeltenoVendor
                     " We highly recommend making a reconnection to get the actual state of your trading portfolio and inform your broker about this issue.");
             }
 
-            return TradingOperationResult.CreateSuccess(response.RequestId);
+            return TradingOperationResult.CreateSuccess(parameters.RequestId);
         }
     }
 }
