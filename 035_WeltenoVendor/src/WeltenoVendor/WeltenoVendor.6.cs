@@ -158,9 +158,9 @@ namespace WeltenoVendor
         {
             FillSymbolInfo(messageSymbol, rSymbol);
 
-            // Instruments that disallow hedging are mapped to Hedging netting, and all others to
+            // Instruments that allow hedging are mapped to Hedging netting, and all others to
             // Combined.
-            messageSymbol.NettingType = rSymbol.AllowHedging == Trilean.False ? NettingType.Hedging : NettingType.Combined;
+            messageSymbol.NettingType = rSymbol.AllowHedging == Trilean.True ? NettingType.Hedging : NettingType.Combined;
             // Quoting is Percentage only when an option expiry date is set.
             messageSymbol.QuotingType = rSymbol.OptionExpiryDate == default ? SymbolQuotingType.Nominal : SymbolQuotingType.Percentage;
 
