@@ -276,6 +276,8 @@ namespace WeltenoVendor
                     break;
                 }
                 long lastTick = replayRequest.FromTime.Ticks;
+                long lastRawTick = 0;
+                int groupStart = 0;
                 List<TradingPlatform.BusinessLayer.IHistoryItem> bars = new List<TradingPlatform.BusinessLayer.IHistoryItem>();
                 foreach (com.prideren.rapi.BarInfo bar in responseWaiter.Response)
                 {
@@ -300,6 +302,11 @@ namespace WeltenoVendor
                         // is not later than the previous kept tick is nudged one tick forward, so
                         // times stay strictly increasing. For example, three trades stamped at T
                         // come out as T, T+1 and T+2 ticks.
+                        if (historyLast.TicksLeft != lastRawTick)
+                        {
+                            groupStart = bars.Count;
+                            lastRawTick = historyLast.TicksLeft;
+                        }
                         if (lastTick >= historyLast.TicksLeft)
                         {
                             historyLast.TicksLeft = lastTick + 1;
@@ -312,10 +319,17 @@ namespace WeltenoVendor
                 {
                     break;
                 }
-                // The next page starts 10 ticks after the last kept item. If that start equals the
+                // The next page starts 10 ticks after the last kept item. On a full page the
+                // trailing trades sharing the last original timestamp are dropped and the next
+                // page starts at that timestamp instead. If that start equals the
                 // current FromTime, no progress was made and the loop stops, so the same page is
                 // never requested forever.
                 var next = bars.Last().TimeLeft.AddTicks(10);
+                if (responseWaiter.Response.Count >= MAX_BARSCOUNT && groupStart > 0)
+                {
+                    bars.RemoveRange(groupStart, bars.Count - groupStart);
+                    next = new DateTime(lastRawTick, DateTimeKind.Utc);
+                }
                 if (next == replayRequest.FromTime)
                 {
                     break;
@@ -399,6 +413,7 @@ namespace WeltenoVendor
                 {
                     return historyItems;
                 }
+                int pageStart = historyItems.Count;
                 foreach (com.prideren.rapi.BarInfo bar in responseWaiter.Response)
                 {
                     cancelationToken = replayRequest.CancellationToken;
@@ -430,8 +445,16 @@ namespace WeltenoVendor
                     break;
                 }
                 // historyItems holds every page gathered so far, so Last() is the newest bar
-                // overall and the next page starts just after it.
+                // overall and the next page starts just after it. On a full page the trailing
+                // bars sharing the last start time are dropped and the next page starts there.
                 var next = historyItems.Last().TimeLeft.AddTicks(10);
+                long lastLeft = historyItems.Last().TicksLeft;
+                int groupStart = historyItems.FindLastIndex(i => i.TicksLeft != lastLeft) + 1;
+                if (responseWaiter.Response.Count >= MAX_BARSCOUNT && groupStart > pageStart)
+                {
+                    historyItems.RemoveRange(groupStart, historyItems.Count - groupStart);
+                    next = new DateTime(lastLeft, DateTimeKind.Utc);
+                }
                 if (next == replayRequest.FromTime)
                 {
                     break;
