@@ -108,7 +108,7 @@ public sealed partial class WeltenoVendor : Vendor
                     barTime = barTime.AddDays(-((int)barTime.DayOfWeek + 6) % 7);
                 
                 // Date-only bars are shifted back by one hour, or two while Central time observes
-                // daylight saving. The statistics and profile loaders shift by two or three hours
+                // daylight saving. The statistics and profile loaders shift by the same amount
                 // for the same kind of bar.
                 barTime = barTime.AddHours(timeZone.IsDaylightSavingTime(barTime) ?  -2 : -1);
             }
@@ -218,9 +218,9 @@ public sealed partial class WeltenoVendor : Vendor
                 if (replayBarsParams.Type == BarType.Weekly)
                     barTime = barTime.AddDays(-((int)barTime.DayOfWeek + 6) % 7);
 
-                // This shift is one hour larger than the one in LoadTimeBars, so the same daily
-                // bar gets a different TicksLeft here than in time bars.
-                barTime = barTime.AddHours(timeZone.IsDaylightSavingTime(barTime) ? -3 : -2);
+                // This shift matches the one in LoadTimeBars, so the same daily
+                // bar gets the same TicksLeft here as in time bars.
+                barTime = barTime.AddHours(timeZone.IsDaylightSavingTime(barTime) ? -2 : -1);
             }
             else
             {
@@ -327,8 +327,8 @@ public sealed partial class WeltenoVendor : Vendor
                 if (replayBarsParams.Type == BarType.Weekly)
                     barTime = barTime.AddDays(-((int)barTime.DayOfWeek + 6) % 7);
 
-                // Same shift as LoadTimeStatistics, one hour larger than LoadTimeBars.
-                barTime = barTime.AddHours(timeZone.IsDaylightSavingTime(barTime) ? -3 : -2);
+                // Same shift as LoadTimeStatistics and LoadTimeBars.
+                barTime = barTime.AddHours(timeZone.IsDaylightSavingTime(barTime) ? -2 : -1);
             }
             else
             {
