@@ -440,8 +440,9 @@ namespace com.prideren.omne.cache
             {
                 return false;
             }
-            // The entry stays in PRI_oChanged if it was there, so changedCount and getChanged
-            // still include it, now with only key fields in its delta.
+            // The entry is taken out of PRI_oChanged, so changedCount and getChanged no longer
+            // include it until it changes again.
+            PRI_oChanged.Remove(oEntry);
             oEntry.lCurUpdates = 0;
             oEntry.bChanged = false;
             oEntry.oCurData = new OMNM();
