@@ -89,6 +89,13 @@ public class miriNexVendorTests : IClassFixture<miriNexFixture>
     }
 
     [Fact]
+    public void PositionWithAPlainStopLossHasItsStopLoss()
+    {
+        // A normal (not guaranteed) stop loss on a position becomes the position's SL order.
+        Assert.True(new ProtoOAPosition { stopLoss = 1.07500 }.HasStopLoss());
+    }
+
+    [Fact]
     public void BarHistoryBecomesBarsRebuiltFromLowAndDeltas()
     {
         var client = fixture.Connect();

@@ -167,9 +167,9 @@ namespace miriNexV20Vendor
         public static long ToMonetary(this double value) => (long)(value * 100.0);
 
         /// <summary>
-        /// A stop loss counts only if the guaranteedStopLoss field is set and stopLoss is non-zero.
+        /// A stop loss counts only if the stopLoss field is set and stopLoss is non-zero.
         /// </summary>
-        public static bool HasStopLoss(this ProtoOAPosition position) => position.ShouldSerializeguaranteedStopLoss() && position.stopLoss != 0;
+        public static bool HasStopLoss(this ProtoOAPosition position) => position.ShouldSerializestopLoss() && position.stopLoss != 0;
 
         /// <summary>
         /// A take profit counts only if the field would be serialized and its value is non-zero.
