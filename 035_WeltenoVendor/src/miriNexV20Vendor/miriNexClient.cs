@@ -376,7 +376,7 @@ namespace miriNexV20Vendor
 			// order error description.
 			errorMessage = protoErrorRes?.Description ?? orderErrorResponse?.Description;
 
-			if (response == null && !string.IsNullOrEmpty(errorMessage))
+			if (response == null)
 				return null;
 
 			return ProtoFactory.Deserialize<ProtoOAExecutionEvent>(response.Payload);
@@ -392,7 +392,7 @@ namespace miriNexV20Vendor
 
 			errorMessage = protoErrorRes?.Description ?? orderErrorResponse?.Description;
 
-			if (response == null && !string.IsNullOrEmpty(errorMessage))
+			if (response == null)
 				return null;
 
 			return ProtoFactory.Deserialize<ProtoOAExecutionEvent>(response.Payload);
@@ -408,7 +408,7 @@ namespace miriNexV20Vendor
 
 			errorMessage = protoErrorRes?.Description ?? orderErrorResponse?.Description;
 
-			if (response == null && !string.IsNullOrEmpty(errorMessage))
+			if (response == null)
 				return null;
 
 			return ProtoFactory.Deserialize<ProtoOAExecutionEvent>(response.Payload);
@@ -424,7 +424,7 @@ namespace miriNexV20Vendor
 			var response = this.ExecuteRequest(message, CancellationToken.None, out var orderErrorResponse, out var protoErrorRes);
 			errorMessage = protoErrorRes?.Description ?? orderErrorResponse?.Description;
 
-			if (response == null && !string.IsNullOrEmpty(errorMessage))
+			if (response == null)
 				return null;
 
 			return ProtoFactory.Deserialize<ProtoOAExecutionEvent>(response.Payload);
@@ -441,7 +441,7 @@ namespace miriNexV20Vendor
 
 			errorMessage = protoErrorRes?.Description ?? orderErrorResponse?.Description;
 
-			if (response == null && !string.IsNullOrEmpty(errorMessage))
+			if (response == null)
 				return null;
 
 			return ProtoFactory.Deserialize<ProtoOAExecutionEvent>(response.Payload);
