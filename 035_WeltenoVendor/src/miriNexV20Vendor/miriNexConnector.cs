@@ -95,6 +95,12 @@ namespace miriNexV20Vendor
             }
 
             outputProcessor?.Stop();
+
+            secureStream?.Dispose();
+            secureStream = null;
+
+            client?.Close();
+            client = null;
         }
 
         /// <summary>
