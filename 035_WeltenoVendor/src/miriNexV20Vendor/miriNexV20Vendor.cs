@@ -447,7 +447,7 @@ namespace miriNexV20Vendor
 		{
 			if (this.miriNexClient != null)
 			{
-				if (this.miriNexClient.IsSessionActive)
+				if (this.miriNexClient.IsSessionActive && this.accountsCache != null)
 				{
 					foreach (var account in this.accountsCache)
 					{
@@ -2604,9 +2604,8 @@ namespace miriNexV20Vendor
 				if (conversionSymbol == null)
 					return;
 
-				// Compared against the default account's deposit asset, not the position
-				// account's.
-				position.IsCrossReverse = conversionSymbol.quoteAssetId == this.accountsCache[this.defaultAccountId].Trader.depositAssetId;
+				// Compared against the position account's deposit asset.
+				position.IsCrossReverse = conversionSymbol.quoteAssetId == this.accountsCache[position.AccountId].Trader.depositAssetId;
 
 				// Spots are subscribed once per conversion symbol. Symbols the terminal already
 				// shows are already streaming.
