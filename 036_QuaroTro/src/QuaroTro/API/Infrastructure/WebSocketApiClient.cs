@@ -100,6 +100,9 @@ internal class WebSocketApiClient
         webSocket.OpenAsync().Wait(cancellationTokenSource.Token);
         // Handlers attach only after the open completes, so a message arriving during the
         // handshake is not routed.
+        webSocket.MessageReceived -= new EventHandler<MessageReceivedEventArgs>(OnMessageReceived);
+        webSocket.Error -= new EventHandler<ErrorEventArgs>(OnError);
+        webSocket.Closed -= new EventHandler(OnClosed);
         webSocket.MessageReceived += new EventHandler<MessageReceivedEventArgs>(OnMessageReceived);
         webSocket.Error += new EventHandler<ErrorEventArgs>(OnError);
         webSocket.Closed += new EventHandler(OnClosed);
@@ -147,8 +150,12 @@ internal class WebSocketApiClient
                 while (enumerator.MoveNext())
                 {
                     ReadOnlySpan<char> delim = enumerator.Current;
-                    // An empty line or invalid JSON makes Deserialize throw, which stops the
-                    // remaining lines of this frame.
+                    if (delim.IsWhiteSpace())
+                    {
+                        continue;
+                    }
+                    // Empty lines are skipped; invalid JSON makes Deserialize throw, which stops
+                    // the remaining lines of this frame.
                     JsonDocument jsonDocument = JsonSerializer.Deserialize<JsonDocument>(delim, serializerOptions);
                     ProcessMessage(jsonDocument);
                 }
