@@ -158,6 +158,23 @@ public class QuaroTroVendorTests
         Assert.Equal(new[] { t0.Ticks, t0.Ticks + 1 }, ticks.Select(t => t.TicksLeft));
         vendor.Disconnect();
     }
+
+    [Fact]
+    public void LoadHistory_Ticks_MoreThanOnePage_AllTradesInRange()
+    {
+        using var server = Server();
+        var t0 = new DateTime(2026, 1, 1, 0, 0, 0, DateTimeKind.Utc);
+        for (var i = 0; i < 1500; i++)
+            server.AddTrade("BTC-USD", "t" + i, t0.AddSeconds(i), 100 + i, 1, "long");
+        var vendor = Connected(server, out _);
+        var ticks = vendor.LoadHistory(new HistoryRequestParameters
+        {
+            SymbolId = "BTC-USD", Aggregation = new HistoryAggregationTick(HistoryType.Last), FromTime = t0, ToTime = t0.AddHours(1), CancellationToken = CancellationToken.None
+        }).Cast<HistoryItemLast>().ToArray();
+        Assert.Equal(1500, ticks.Length);
+        Assert.Equal((t0.Ticks, 100.0), (ticks[0].TicksLeft, ticks[0].Price));
+        vendor.Disconnect();
+    }
 }
 
 public class QuaroTroSigningTests

@@ -176,8 +176,8 @@ namespace 냂
 
             error = default;
 
-            // Fetches a single page of at most 1000 trades from offset 0; the unconditional break
-            // at the end of the body means the loop never requests a second page.
+            // Fetches pages of at most 1000 trades starting from offset 0 until a short page is
+            // returned or the start bound is passed.
             while (continueProcessing && !cancellationToken.IsCancellationRequested)
             {
                 var trades = this.GetTrades(market, offset, limit, cancellationToken, out error);
@@ -203,7 +203,10 @@ namespace 냂
                     result.Add(trade);
                 }
 
-                break;
+                if (trades.Length < limit)
+                    break;
+
+                offset += trades.Length;
             }
 
             return result.ToArray();
