@@ -88,4 +88,58 @@ public class AlertMonitorTests
             Core.Instance.OnAlert -= OnAlert;
         }
     }
+
+    // A condition list with no condition built (here an empty one) beside a real list of two conditions: a change of
+    // only one of the two conditions does not fire the monitor; it fires once both hold.
+    [Fact]
+    public void AnEmptyConditionListDoesNotFireTheMonitorOnAnotherListsPartialChange()
+    {
+        Core.Instance.Initialize();
+        var connection = Core.Instance.Connections.CreateConnection(new ConnectionInfo
+        { Name = "alert groups", VendorName = AlertTestVendor.VENDOR_NAME, Settings = new List<SettingItem>(), SyncMsgProcessing = true });
+        connection.Connect();
+        var vendor = (AlertTestVendor)connection.Vendor;
+        vendor.SendSymbol("AG", 100);
+        var symbol = connection.BusinessObjects.GetSymbol("AG");
+
+        var message = CustomAction.Create(CustomActionType.Message, null).Settings;
+        message.OfType<SettingItemString>().Single().Value = "above 103";
+        var alerts = new List<Alert>();
+        void OnAlert(Alert alert) { lock (alerts) alerts.Add(alert); }
+        Core.Instance.OnAlert += OnAlert;
+        using var manager = new AlertsManager();
+        try
+        {
+            AlertMonitorBinaryExpression Above(double level) => new()
+            {
+                LeftOperand = new SymbolOperand(symbol, "fairPrice"),
+                Condition = ExpressionOperandCondition.Greater,
+                RightOperand = new CustomDoubleOperand(level),
+            };
+            var container = new AlertMonitorExpressionContainer(Above(101));
+            container.ExpressionLists[0].Expressions.Add(Above(103));
+            container.ExpressionLists.Add(new AlertMonitorExpressionList());
+            var monitor = manager.Create(new AlertMonitorParameters
+            {
+                AlertMonitorType = AlertMonitorType.Price,
+                ExpressionContainer = container,
+                Actions = [new ActionWrapper(message)],
+                AfterExecutionAction = AlertMonitorAfterExecutionAction.Disable,
+            });
+            monitor.Start();
+
+            vendor.SendSymbol("AG", 100);
+            vendor.SendSymbol("AG", 102);  // only the first condition holds
+            Assert.NotEqual(AlertMonitorStatus.Detached, monitor.Status);
+
+            vendor.SendSymbol("AG", 104);
+            Assert.True(SpinWait.SpinUntil(() => { lock (alerts) return alerts.Count > 0; }, TimeSpan.FromSeconds(60)));
+            Assert.Equal("above 103", Assert.Single(alerts).Text);
+            Assert.Equal(AlertMonitorStatus.Detached, monitor.Status);
+        }
+        finally
+        {
+            Core.Instance.OnAlert -= OnAlert;
+        }
+    }
 }

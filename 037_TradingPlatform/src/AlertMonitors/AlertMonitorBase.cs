@@ -56,8 +56,8 @@ internal abstract class AlertMonitorBase : BindableEntity, IAlertMonitor
 
         try
         {
-            // A group with no conditions makes All return true, so an empty group counts as
-            // satisfied whenever any condition raises a change.
+            // All would count a group with no conditions as satisfied, so SubscribeConditions
+            // adds no empty group.
             triggered = conditionGroups.Any(group => group.All(condition => condition.State));
             
             // Acts only on the rising edge: a group that stays fully true across later state
@@ -424,9 +424,10 @@ internal abstract class AlertMonitorBase : BindableEntity, IAlertMonitor
                     group.Add(condition);
             }
 
-            // A group is added even when every expression was skipped or failed, and an empty
-            // group always counts as true.
-            conditionGroups.Add(group);
+            // A group is added only when at least one condition was built, since an empty
+            // group would always count as true.
+            if (group.Count > 0)
+                conditionGroups.Add(group);
         }
     }
     
