@@ -58,6 +58,10 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
 
     private void Evaluate()
     {
+        if (leftValue == null || rightValue == null)
+        {
+            return;
+        }
         (System.IComparable, System.IComparable) value = (leftValue.PreviousValue, leftValue.Value);
         (System.IComparable, System.IComparable) value2 = (rightValue.PreviousValue, rightValue.Value);
         // Both operands are passed as (previous, current) pairs, so a condition can test a
@@ -287,7 +291,7 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
                     }
                     if (text == a.bt.냶냏())
                     {
-                        return new 낙냪<double>(currentSymbol) { LastToValue = last => last.QuoteAssetVolume, DayBarToValue = dayBar => currentSymbol.QuoteAssetVolume };
+                        return new 낙냪<double>(currentSymbol) { LastToValue = last => currentSymbol.QuoteAssetVolume, DayBarToValue = dayBar => dayBar.QuoteAssetVolume };
                     }
                     if (text == a.bt.냶널())
                     {
