@@ -735,7 +735,7 @@ namespace TradingPlatform.PresentationLayer
 
             switch (e.NewState)
             {
-                case ConnectionState.Connected:
+                case ConnectionState.Disconnected:
                     {
                         Core.Instance.PushDealTicket(
                             connection.Name + Strings.ConnectionClosed,
