@@ -577,9 +577,13 @@ namespace TradingPlatform.PresentationLayer
         {
             if (e is null)
                 return;
-            // Live chat is shown as a context menu built from the parameters, and RSS as a combo
-            // box. Both return before the lock and template checks.
-            if (e.Name == BusinessLayer.BrandingTarget.LIVE_CHAT_PLUGIN_NAME)
+            // Live chat with a context menu parameter or a telegram or vk link is shown as a
+            // context menu built from the parameters, and RSS as a combo box. Both return before
+            // the lock and template checks.
+            if (e.Name == BusinessLayer.BrandingTarget.LIVE_CHAT_PLUGIN_NAME
+                && (e.Parameters?.GetParam(Const.DEFAULT_PARAMETER) is NativeContextMenu
+                    || Application.Instance.BrandingInformation.LiveChatUrl.Contains(strings.telegram)
+                    || Application.Instance.BrandingInformation.LiveChatUrl.Contains(strings.vk)))
             {
                 _ = Application.Instance.Dispatcher.InvokeAsync(() => { ProcessPluginSetupCommand(e.Parameters); return false; });
                 return;
@@ -589,9 +593,8 @@ namespace TradingPlatform.PresentationLayer
                 _ = Application.Instance.Dispatcher.InvokeAsync(() => { ProcessApplicationCommandOpenPluginModalFirst(e); return false; });
                 return;
             }
-            // This branch can never run, because a LIVE_CHAT_PLUGIN_NAME command already returned
-            // in the first check above. Changing the order of these checks would change which path
-            // live chat takes.
+            // This branch takes a live chat command that the first check let through, a plain web
+            // link without a context menu parameter, and opens it in the external browser.
             if (e.Name == BusinessLayer.BrandingTarget.LIVE_CHAT_PLUGIN_NAME
                 && !Application.Instance.BrandingInformation.LiveChatUrl.Contains(strings.telegram)
                 && !Application.Instance.BrandingInformation.LiveChatUrl.Contains(strings.vk))
