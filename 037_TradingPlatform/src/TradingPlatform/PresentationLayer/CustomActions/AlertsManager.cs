@@ -185,10 +185,10 @@ namespace TradingPlatform.PresentationLayer.CustomActions
         /// <inheritdoc/>
         public IEnumerator<IAlertMonitor> GetEnumerator()
         {
-            // The lock covers only the creation of the enumerator; the walk itself reads the live
-            // dictionary, so a concurrent Create or Delete can make it throw.
+            // The lock covers a snapshot of the values; the walk reads that copy, so a concurrent
+            // Create or Delete does not affect it.
             lock (syncRoot)
-                return alerts.Values.GetEnumerator();
+                return alerts.Values.ToList<IAlertMonitor>().GetEnumerator();
         }
 
         System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
@@ -228,10 +228,11 @@ namespace TradingPlatform.PresentationLayer.CustomActions
                         // Entries that are not setting groups are skipped without error.
                         if (alertObject.Value is IList<SettingItem> alert)
                         {
-                            // Restored alerts get no Updated subscription and raise no Created
+                            // Restored alerts get an Updated subscription but raise no Created
                             // event, unlike alerts made through Create; a duplicate id makes Add
                             // throw.
                             var item = 낙.낙냵.낿(alert);
+                            item.Updated += OnAlertMonitorUpdated;
 
                             lock (syncRoot)
                                 this.alerts.Add(item.UniqueId, item);
