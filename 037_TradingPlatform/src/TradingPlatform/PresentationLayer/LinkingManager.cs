@@ -17,6 +17,7 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 	private IDictionary<string, Linking.LinkDataStorage> dataCollectors;
 	private IDictionary<string, LinkingColor> linkingColors;
 	private HashSet<LinkingScope> linkingScopes;
+	private readonly Dictionary<object, LinkingColor> installedColors = new();
 
 	public LinkingScope[] AllScopes => linkingScopes.ToArray();
 	public LinkingColor[] AllColors => linkingColors.Values.ToArray();
@@ -147,20 +148,29 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 
 		// A panel created already joined to a colour takes its scopes at once, since no
 		// state-change event will announce that link.
+		installedColors[linkable] = linkable.LinkingState.SelectedColor;
 		InstallScopes(linkable.LinkingState.SelectedColor, linkable.LinkingState.SelectedScopes);
 	}
 
 	private void OnLinkingStateChanged(object sender, LinkingEntityEventArgs args)
 	{
-		// When a panel switches colour, its scopes are released on the old colour and taken on the
-		// new one; a null new colour means the panel was unlinked.
-		if (args.PreviousLinkingColor != null && args.PreviousLinkingColor != args.LinkingColor)
+		// When a panel switches colour, its scopes are released on the colour they were installed
+		// on and taken on the new one; a null new colour means the panel was unlinked. The scope
+		// and refresh events carry no previous colour, so the installed one is tracked here.
+		installedColors.TryGetValue(sender, out var installedColor);
+		if (installedColor != args.LinkingColor)
 		{
-			UninstallScopes(args.PreviousLinkingColor, args.SelectedScopes);
+			if (installedColor != null)
+			{
+				UninstallScopes(installedColor, args.SelectedScopes);
+			}
+
 			if (args.LinkingColor != null)
 			{
 				InstallScopes(args.LinkingColor, args.SelectedScopes);
 			}
+
+			installedColors[sender] = args.LinkingColor;
 		}
 
 		// Only the difference between the old and new scope sets is applied, so scopes kept on
@@ -189,11 +199,11 @@ public class LinkingManager : ILinkingManager, ICustomizable, IDisposable
 		}
 
 		linkable.LinkingStateChanged -= OnLinkingStateChanged;
-		if (linkable.LinkingState.SelectedColor != null)
+		if (installedColors.Remove(linkable, out var installedColor) && installedColor != null)
 		{
 			// Releases the scopes of a closing panel so its colour no longer counts it as a
 			// holder.
-			UninstallScopes(linkable.LinkingState.SelectedColor, linkable.LinkingState.SelectedScopes);
+			UninstallScopes(installedColor, linkable.LinkingState.SelectedScopes);
 		}
 	}
 
