@@ -2693,10 +2693,14 @@ namespace TradingPlatform.PresentationLayer
                     if (!string.IsNullOrEmpty(oldDirectoryName))
                     {
                         // At most one orphan folder is moved per update, and the first one found
-                        // is taken. Directory.Move throws if the target folder exists, which it
-                        // always does here because GetCacheFolderForHistoricalSymbol created it
-                        // above. That throw is logged and the symbol file is then not written.
-                        Directory.Move(symbolDirectory.FullName, folderPath);
+                        // is taken. Directory.Move needs a free target name, so the empty folder
+                        // that GetCacheFolderForHistoricalSymbol created above is removed first.
+                        // A target that already holds data is kept and nothing is moved.
+                        if (!Directory.EnumerateFileSystemEntries(folderPath).Any())
+                        {
+                            Directory.Delete(folderPath);
+                            Directory.Move(symbolDirectory.FullName, folderPath);
+                        }
                         break;
                     }
                 }
