@@ -110,9 +110,9 @@ public class Theme : ITheme, IDisposable, IComparable
 	internal Theme(DirectoryInfo themeFolder) : this()
 	{
 		Name = themeFolder.Name;
-		// Type comes from where the folder lives. Any path containing the temporary themes folder
+		// Type comes from where the folder lives. Any path containing the custom themes folder
 		// counts as Custom.
-		Type = themeFolder.FullName.Contains(FilesHelper.PathTemporaryThemesFolder) ? ThemeType.Custom : ThemeType.BuiltIn;
+		Type = themeFolder.FullName.Contains(FilesHelper.PathCustomThemesFolder) ? ThemeType.Custom : ThemeType.BuiltIn;
 		_folder = themeFolder.FullName;
 		_pathFile = Path.Combine(themeFolder.FullName, FolderName, FileName);
 		PopulateColors();
