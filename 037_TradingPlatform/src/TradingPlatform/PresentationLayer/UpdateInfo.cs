@@ -19,7 +19,7 @@ public class UpdateInfo : IXElementSerialization
     [DataMember(Name = "version")]
     private string VersionText
     {
-        get => Version.ToString();
+        get => Version?.ToString();
         // Throws on text that is not a valid version, so a bad version element aborts
         // FromXElement.
         set => Version = new Version(value);
