@@ -48,7 +48,7 @@ namespace TradingPlatform.PresentationLayer
                 Save();
                 // Only deleted when the path really changed. A workspace that is not initialized
                 // keeps fileName unchanged, so nothing is deleted.
-                if (!string.IsNullOrEmpty(oldFileName) && oldFileName != fileName)
+                if (!string.IsNullOrEmpty(oldFileName) && !string.Equals(oldFileName, fileName, StringComparison.OrdinalIgnoreCase))
                 {
                     var oldPath = Path.Combine(FilesHelper.PathWorkspacesFolder, oldFileName);
                     if (File.Exists(oldPath))
