@@ -1262,19 +1262,19 @@ namespace TradingPlatform.PresentationLayer
 
 					SettingItem xItem = positionGroup.GetItemByName("X");
 					if (xItem != null)
-						bounds.Width = (int)xItem.Value;
+						bounds.X = (int)xItem.Value;
 
 					SettingItem yItem = positionGroup.GetItemByName("Y");
 					if (yItem != null)
-						bounds.Height = (int)yItem.Value;
+						bounds.Y = (int)yItem.Value;
 
 					SettingItem widthItem = positionGroup.GetItemByName("Width");
 					if (widthItem != null)
-						bounds.X = (int)widthItem.Value;
+						bounds.Width = (int)widthItem.Value;
 
 					SettingItem heightItem = positionGroup.GetItemByName("Height");
 					if (heightItem != null)
-						bounds.Y = (int)heightItem.Value;
+						bounds.Height = (int)heightItem.Value;
 
 					if (bounds.Width == 0 || bounds.Height == 0)
 					{
@@ -1381,7 +1381,6 @@ namespace TradingPlatform.PresentationLayer
 			Application.Instance.OnAsyncTimer -= new System.Action(OnSyncTimer);
 			Application.Instance.UpdateSettings -= new System.Action(OnSettingsChanged);
 
-			nativeWindowFactory = null;
 			this.dispatcher = null;
 
 			if (this.Workspaces != null)
@@ -1445,6 +1444,7 @@ namespace TradingPlatform.PresentationLayer
 				nativeWindowFactory.PowerModeChanged -= OnPowerModeChanged;
 				nativeWindowFactory.Dispose();
 			}
+			nativeWindowFactory = null;
 		}
 
 		void DraggingToArea(INativeWindow win)
