@@ -35,4 +35,28 @@ public class SettingsBackupTests
                 Directory.Delete(FilesHelper.PathOutputFolder, true);
         }
     }
+
+    // Restoring from a damaged archive fails before the current settings are touched.
+    [Fact]
+    public void Restoring_a_damaged_archive_keeps_the_settings_files()
+    {
+        string kept = Path.Combine(FilesHelper.PathSettingsFolder, "Workspaces", "Kept.xml");
+        string zip = Path.Combine(Path.GetTempPath(), "PlatformHost.Tests." + Path.GetRandomFileName() + ".zip");
+        try
+        {
+            Directory.CreateDirectory(Path.GetDirectoryName(kept));
+            File.WriteAllText(kept, "<Items />");
+            File.WriteAllText(zip, "not an archive");
+
+            new 낙.SettingsBackupManager().RestoreBackup(zip);
+
+            Assert.Equal("<Items />", File.ReadAllText(kept));
+        }
+        finally
+        {
+            File.Delete(zip);
+            if (File.Exists(kept))
+                File.Delete(kept);
+        }
+    }
 }

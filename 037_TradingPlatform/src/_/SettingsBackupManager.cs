@@ -90,11 +90,35 @@ namespace 낙
             try
             {
                 FilesHelper.CheckFilePath(path);
-                // ExtractToDirectory throws when a target file already exists, so the folder is
-                // emptied first; if extraction then fails, the settings folder stays empty or
-                // partial.
-                DeleteFolder(FilesHelper.PathSettingsFolder);
-                ZipFile.ExtractToDirectory(path, FilesHelper.PathSettingsFolder);
+                // The archive is extracted into a sibling staging folder first, and the current
+                // settings are only swapped out once extraction has succeeded; if the swap fails,
+                // the previous folder is moved back.
+                string root = FilesHelper.PathSettingsFolder.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
+                string staging = root + "." + Path.GetRandomFileName();
+                string previous = root + "." + Path.GetRandomFileName();
+                try
+                {
+                    ZipFile.ExtractToDirectory(path, staging);
+                    Directory.Move(FilesHelper.PathSettingsFolder, previous);
+                    try
+                    {
+                        Directory.Move(staging, FilesHelper.PathSettingsFolder);
+                    }
+                    catch
+                    {
+                        Directory.Move(previous, FilesHelper.PathSettingsFolder);
+                        throw;
+                    }
+
+                    DeleteFolder(previous);
+                }
+                finally
+                {
+                    if (Directory.Exists(staging))
+                    {
+                        Directory.Delete(staging, recursive: true);
+                    }
+                }
             }
             catch (Exception s)
             {
