@@ -24,10 +24,18 @@ namespace 낙
         /// <inheritdoc/>
         event EventHandler 낙넏.OnValueChanged
         {
-            // Each call wraps the handler in a new delegate, and delegates with the same method
-            // and target compare equal, so remove still finds the one added.
-            add => OnValueChanged += new EventHandler<ValueChangedEventArgs<T>>(value.Invoke);
-            remove => OnValueChanged -= new EventHandler<ValueChangedEventArgs<T>>(value.Invoke);
+            // Each call rebinds the handler's own methods and targets, and delegates with the same
+            // method and target compare equal, so remove still finds the one added.
+            add => OnValueChanged += Wrap(value);
+            remove => OnValueChanged -= Wrap(value);
+        }
+
+        private static EventHandler<ValueChangedEventArgs<T>> Wrap(EventHandler handler)
+        {
+            EventHandler<ValueChangedEventArgs<T>> result = null;
+            foreach (var d in handler.GetInvocationList())
+                result += (EventHandler<ValueChangedEventArgs<T>>)Delegate.CreateDelegate(typeof(EventHandler<ValueChangedEventArgs<T>>), d.Target, d.Method);
+            return result;
         }
 
         /// <summary>
