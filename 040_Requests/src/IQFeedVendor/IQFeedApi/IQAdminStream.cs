@@ -30,18 +30,16 @@ namespace IQFeedVendor.IQFeedApi
             if (fields.Length > 1 && fields[0] == a.g.낒냓() && fields[1] == a.g.낒냷())
             {
                 var stats = new IQAdminStatsMessage(fields);
-                // Once set, the flag is never cleared here, so a later status change does not make
-                // Connected false.
-                if (isServerConnected == false)
-                {
-                    isServerConnected = stats.Status == a.g.냀();
-                }
+                // Every stats line updates the flag, so a later status change is reflected in
+                // Connected.
+                isServerConnected = stats.Status == a.g.냀();
                 RaiseMessage(stats);
             }
         }
 
         public override bool Connect()
         {
+            isServerConnected = false;
             var connected = base.Connect();
             if (connected)
             {
@@ -58,6 +56,7 @@ namespace IQFeedVendor.IQFeedApi
             // Sent before base.Disconnect so the unregister goes out while the socket is still
             // open.
             socket.Send(a.g.낒냛());
+            isServerConnected = false;
             base.Disconnect();
         }
     }
