@@ -299,6 +299,7 @@ namespace IQFeedVendor.IQFeedApi
                     {
                         case 'F': if (s == a.g.낒넋()) { FinancialStatusIndicator = fields[i]; continue; } else continue;
                         case 'P': if (s == a.g.낒냍()) { PercentOffAverageVolume = IQParser.ParseDouble(fields[i]); continue; } else continue;
+                        case 'M': if (s == "Most Recent Trade Day Code") { MostRecentTradeDayCode = IQParser.ParseInt(fields[i]); continue; } else continue;
                         default: continue;
                     }
                     case 21:
