@@ -323,7 +323,7 @@ namespace IQFeedVendor
                     // cached under it, but only series of the preferred underlier are returned.
                     var serieId = $"{optionalInfo.UnderlierName}_{optionalInfo.ExpirationDate}";
 
-                    if (!optionSeriesCache.TryGetValue(serieId, out var list))
+                    if (!hashSet.Contains(serieId) || !optionSeriesCache.TryGetValue(serieId, out var list))
                     {
                         list = new List<OptionInformation>();
                         optionSeriesCache[serieId] = list;
@@ -344,8 +344,8 @@ namespace IQFeedVendor
                         }
                     }
 
-                    // Appends on every call, so requesting the same chain again adds duplicate
-                    // strikes to the cached series.
+                    // The cached series list is rebuilt on its first contract in each call, so
+                    // requesting the same chain again replaces its strikes.
                     list.Add(optionalInfo);
                 }
             }
