@@ -98,4 +98,17 @@ public sealed class IQFeedVendorTests
         Assert.Equal(new DateTime(2024, 1, 3).Ticks, days[0].TicksLeft);
         Assert.Equal((102, 104, 101, 103, 1002.0), (days[0].Open, days[0].High, days[0].Low, days[0].Close, days[0].Volume));
     }
+
+    [Fact]
+    public void History_WeeklyBarsOfAPastRange()
+    {
+        // The feed holds 1 to 10 January 2024: the weeks of 1 and 8 January. A range in the first week gets that week only.
+        var weeks = fixture.Vendor.LoadHistory(new HistoryRequestParameters
+        {
+            SymbolId = "AAPL", FromTime = new DateTime(2024, 1, 1, 0, 0, 0, DateTimeKind.Utc), ToTime = new DateTime(2024, 1, 5, 0, 0, 0, DateTimeKind.Utc),
+            Aggregation = new HistoryAggregationTime(Period.WEEK1, HistoryType.Last)
+        }).Cast<HistoryItemBar>().ToArray();
+        Assert.Equal(new[] { new DateTime(2024, 1, 1).Ticks }, weeks.Select(w => w.TicksLeft));
+        Assert.Equal((100, 108, 99, 107), (weeks[0].Open, weeks[0].High, weeks[0].Low, weeks[0].Close));
+    }
 }

@@ -212,13 +212,13 @@ namespace IQFeedVendor
                     historyMessage = new HistoryDayMessage(historyRequestParameters.SymbolId, from.TimeOfDay == TimeSpan.Zero ? from : from.Date.AddDays(1), to, 0, 1);
                     break;
                 case BasePeriod.Week:
-                    // Weekly and monthly requests ask for a count of bars instead of a range: a
-                    // 30-day span gives ceil(30/7)=5 weeks, or ceil(30/28)=2 months. Bars before
-                    // FromTime are dropped below.
-                    historyMessage = new HistoryWeekMessage(historyRequestParameters.SymbolId, (int)Math.Ceiling((historyRequestParameters.ToTime - historyRequestParameters.FromTime).TotalDays / 7), 1, 1);
+                    // Weekly and monthly requests ask for a count of bars back from now instead of
+                    // a range: a 30-day span gives ceil(30/7)=5 weeks, or ceil(30/28)=2 months. Bars
+                    // before FromTime or after ToTime are dropped below.
+                    historyMessage = new HistoryWeekMessage(historyRequestParameters.SymbolId, (int)Math.Ceiling((DateTime.UtcNow - historyRequestParameters.FromTime).TotalDays / 7), 1, 1);
                     break;
                 case BasePeriod.Month:
-                    historyMessage = new HistoryMonthMessage(historyRequestParameters.SymbolId, (int)Math.Ceiling((historyRequestParameters.ToTime - historyRequestParameters.FromTime).TotalDays / 28), 1, 1);
+                    historyMessage = new HistoryMonthMessage(historyRequestParameters.SymbolId, (int)Math.Ceiling((DateTime.UtcNow - historyRequestParameters.FromTime).TotalDays / 28), 1, 1);
                     break;
                 default:
                     return resultList;
@@ -247,6 +247,9 @@ namespace IQFeedVendor
                     date = date.AddDays(daysShift);
                 }
                 if (date < historyRequestParameters.FromTime)
+                    continue;
+
+                if (date > historyRequestParameters.ToTime)
                     continue;
 
                 var item = new HistoryItemBar
