@@ -96,7 +96,7 @@ namespace IQFeedVendor
         }
 
         /// <summary>
-        /// Strips the "-L2" suffix only if the result still ends in "-L2"; otherwise the symbol is
+        /// Strips the "-L2" suffix unless the result still ends in "-L2"; in that case the symbol is
         /// returned unchanged.
         /// </summary>
         private static string GetNormalSymbol(string symbol)
@@ -106,7 +106,7 @@ namespace IQFeedVendor
 
             var normalSymbol = symbol.Remove(symbol.Length - 3, 3);
 
-            if (!IsUpdateSymbol(normalSymbol))
+            if (IsUpdateSymbol(normalSymbol))
                 return symbol;
 
             return normalSymbol;
