@@ -49,7 +49,7 @@ namespace 냯
         {
             try
             {
-                if (Connected)
+                if (socket != null)
                 {
                     Disconnect();
                 }
@@ -119,6 +119,7 @@ namespace 냯
 
         private void ReadLoop(CancellationToken cancellationToken)
         {
+            var socket = this.socket;
             StringBuilder incomingMessageText = new StringBuilder();
             byte[] incomingMessageBuffer = new byte[262144];
             while (true)
@@ -139,11 +140,11 @@ namespace 냯
                     {
                         break;
                     }
-                    // A readable socket with nothing available also covers a peer close, which
-                    // makes the loop keep polling instead of receiving zero bytes.
+                    // A readable socket with nothing available means the peer closed the
+                    // connection, so the loop ends.
                     if (socket.Available == 0)
                     {
-                        continue;
+                        break;
                     }
                     int receivedBytesCount = socket.Receive(incomingMessageBuffer, 0, incomingMessageBuffer.Length, SocketFlags.None);
                     if (cancellationToken.IsCancellationRequested)
