@@ -81,6 +81,18 @@ namespace 냯
         /// </summary>
         public void Connect(string address, string port, CancellationToken cancellationToken)
         {
+            adminSocket.UpdateReceived -= OnUpdate;
+            adminSocket.UpdateReceived += OnUpdate;
+            chainsSocket.UpdateReceived -= OnUpdate;
+            chainsSocket.UpdateReceived += OnUpdate;
+            levelOneSocket.UpdateReceived -= OnUpdate;
+            levelOneSocket.UpdateReceived += OnUpdate;
+            levelTwoSocket.UpdateReceived -= OnUpdate;
+            levelTwoSocket.UpdateReceived += OnUpdate;
+            lookupSocket.UpdateReceived -= OnUpdate;
+            lookupSocket.UpdateReceived += OnUpdate;
+            secondaryLookupSocket.UpdateReceived -= OnUpdate;
+            secondaryLookupSocket.UpdateReceived += OnUpdate;
             iqConnectProcess = new 냯낸();
             iqConnectProcess.낿();
             cancellationToken.ThrowIfCancellationRequested();
