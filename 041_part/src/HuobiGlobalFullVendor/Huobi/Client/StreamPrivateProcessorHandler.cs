@@ -118,10 +118,10 @@ internal class StreamPrivateProcessorHandler<TOrder, TTriggerOrder, TPosition, T
     protected override bool TryProcessResponse(Newtonsoft.Json.Linq.JObject t)
     {
         var statusToken = t.SelectToken(StringTable.OpField());
-        if (statusToken != null && statusToken.ToString() == StringTable.ErrorValue())
+        if (statusToken != null && statusToken.ToString() != StringTable.NotifyOp())
         {
-            // Only error replies complete the single shared waiter; any other reply goes to the
-            // base handling.
+            // Every reply, error or success, completes the single shared waiter; notify updates go
+            // to the base handling.
             this.responseWaiter.Response = t.ToObject<DerivativeStreamResponse>();
             this.responseWaiter.isFinish = true;
             return true;
@@ -175,6 +175,7 @@ internal class StreamPrivateProcessorHandler<TOrder, TTriggerOrder, TPosition, T
 
         if (message is DerivativeStreamRequest)
         {
+            this.responseWaiter.isFinish = false;
             this.Send(obj, token);
             // One waiter serves every request, so concurrent requests share a single response slot
             // and a 60 second timeout.
