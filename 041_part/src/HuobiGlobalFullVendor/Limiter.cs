@@ -91,10 +91,9 @@ namespace HuobiGlobalFullVendor
 			{
 				var now = Core.Instance.TimeUtils.DateTimeUtcNow;
 
-				// The count reaches this branch only after more than the maximum has been
-				// recorded. With max 20, the wait happens on the call after the 21st increment in
-				// a window.
-				if (_currentRequest > _maxNumberOfRequest)
+				// The count reaches this branch once the maximum has been recorded. With max 20,
+				// the wait happens on the call after the 20th increment in a window.
+				if (_currentRequest >= _maxNumberOfRequest)
 				{
 					var time = now - _lastRequest;
 					// Waits out the rest of the window. For example, with a 2 s interval and 0.5 s
@@ -105,9 +104,8 @@ namespace HuobiGlobalFullVendor
 					}
 
 					_currentRequest = 0;
-					// The new window starts at the time taken before the wait, not at the time
-					// after it.
-					_lastRequest = now;
+					// The new window starts at the time taken after the wait.
+					_lastRequest = Core.Instance.TimeUtils.DateTimeUtcNow;
 				}
 				else if ((now - _lastRequest) > _interval)
 				{
