@@ -73,9 +73,12 @@ internal class HuobiGlobalSpotTradingVendor : HuobiGlobalVendorBase
 			{
 				return ConnectionResult.CreateCancelled(Texts.DefaultText());
 			}
-			// The error message from the balance call is not checked here; the next error check
-			// happens after open orders are fetched.
+			// The error message from the balance call is checked before the balances are read.
 			HuobiBalanceResult balanceResult = this.api.GetBalance(item, cancellationToken, out errMsg);
+			if (!string.IsNullOrEmpty(errMsg) || balanceResult == null)
+			{
+				return ConnectionResult.CreateFail(string.IsNullOrEmpty(errMsg) ? Texts.UnknownError() : errMsg, null);
+			}
 			if (!this.balances.TryGetValue(item.Id, out var value))
 			{
 				value = new Dictionary<string, HuobiBalance>();
@@ -424,7 +427,7 @@ internal class HuobiGlobalSpotTradingVendor : HuobiGlobalVendorBase
 			{
 				order.AccountId = value2.AccountId;
 				messageOrderHistory = new MessageOrderHistory(this.CreateOrderMessage(order));
-				if (order.Status == HuobiSpotOrderState.Canceled)
+				if (order.Status == HuobiSpotOrderState.Canceled || order.Status == HuobiSpotOrderState.PartialCanceled)
 				{
 					messageCloseOrder = new MessageCloseOrder
 					{
