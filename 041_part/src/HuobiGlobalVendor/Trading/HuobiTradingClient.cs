@@ -54,7 +54,7 @@ namespace HuobiGlobalVendor.Trading
             List<HuobiOrder> all = new List<HuobiOrder>();
             bool needNextRequest = true;
             // Each pass fetches up to 500 orders. A full page means more may follow, so the loop
-            // asks again from the first order of that page. It stops on an error, on an empty or
+            // asks again from the last order of that page. It stops on an error, on an empty or
             // null page, or on a short page.
             while (needNextRequest)
             {
@@ -71,7 +71,7 @@ namespace HuobiGlobalVendor.Trading
                 // even if that request comes back empty.
                 needNextRequest = list.Length == limitPerPage;
                 if (needNextRequest)
-                    after = list[0].Id;
+                    after = list[list.Length - 1].Id;
             }
             return all.ToArray();
         }
