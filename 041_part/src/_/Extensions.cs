@@ -50,8 +50,8 @@ namespace 낰
         };
 
         /// <summary>
-        /// PartialCanceled maps to Opened, not Cancelled, while Cancelling already counts as
-        /// Cancelled. Unknown states throw NotSupportedException, unlike the other mappers, which
+        /// PartialCanceled and Cancelling both count as Cancelled, like Canceled.
+        /// Unknown states throw NotSupportedException, unlike the other mappers, which
         /// throw ArgumentException.
         /// </summary>
         public static OrderStatus ToOrderStatus(this HuobiSpotOrderState t) => t switch
@@ -60,7 +60,7 @@ namespace 낰
             HuobiSpotOrderState.PartialFilled => OrderStatus.PartiallyFilled,
             HuobiSpotOrderState.Cancelling or HuobiSpotOrderState.Canceled => OrderStatus.Cancelled,
             HuobiSpotOrderState.Filled => OrderStatus.Filled,
-            HuobiSpotOrderState.PartialCanceled => OrderStatus.Opened,
+            HuobiSpotOrderState.PartialCanceled => OrderStatus.Cancelled,
             _ => throw new NotSupportedException(Vendor.Config업체.낚),
         };
 
