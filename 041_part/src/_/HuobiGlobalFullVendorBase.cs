@@ -455,11 +455,13 @@ namespace 낣
                 return result;
             }
 
-            // ModifyOrder ends by cancelling the pending order. The additional parameters are
+            // ModifyOrder cancels the pending order and then places its replacement. The additional parameters are
             // rebuilt from the stored order's post-only flag, reduce-only flag and price type.
             var placeOrderParameters = new PlaceOrderRequestParameters(parameters) { AdditionalParameters = additionalParameters };
 
             result = this.CancelPendingOrder(symbol, parameters.RequestId, parameters.OrderId, parameters.CancellationToken);
+            if (result.Status == TradingOperationResultStatus.Success)
+                result = this.PlaceOrder(placeOrderParameters);
             return result;
         }
 
@@ -1091,6 +1093,8 @@ namespace 낣
 
         private void OnMarginUpdate(TMargin margin)
         {
+            this.marginsByCurrency[margin.Currency] = margin;
+
             // The hook runs with notify true before the balance is built from the same margin.
             this.OnMarginReceived(margin, true);
 
@@ -1648,17 +1652,20 @@ namespace 낣
 
                             // Keeps the latest reset time reported by any reply in the batch, so
                             // the sleep below waits out the longest window.
-                            if (limitResult.Limits.TimeReset > timeReset)
-                                timeReset = limitResult.Limits.TimeReset;
-
-                            if (!String.IsNullOrEmpty(limitResult.Error))
+                            lock (result)
                             {
-                                result.Error = limitResult.Error;
-                                return;
-                            }
+                                if (limitResult.Limits != null && limitResult.Limits.TimeReset > timeReset)
+                                    timeReset = limitResult.Limits.TimeReset;
 
-                            if (limitResult.Items != null)
-                                result.Items.AddRange(limitResult.Items);
+                                if (!String.IsNullOrEmpty(limitResult.Error))
+                                {
+                                    result.Error = limitResult.Error;
+                                    return;
+                                }
+
+                                if (limitResult.Items != null)
+                                    result.Items.AddRange(limitResult.Items);
+                            }
                         });
 
                     tasks.Add(task);
