@@ -150,9 +150,9 @@ namespace 낣
             // parsing. Text that doesn't parse is ignored without a message.
             if (int.TryParse(item.Value?.ToString().Replace(az.낒냷(), az.냨()) ?? string.Empty, out int leverage))
             {
-                // This compares against the isolated LeverageRate, not CrossLeverageRate, so
-                // picking a cross value equal to the isolated one makes no request.
-                if (symbol.LeverageRate == leverage)
+                // This compares against CrossLeverageRate, so picking the current cross value
+                // makes no request.
+                if (symbol.CrossLeverageRate == leverage)
                     return;
                 // The request gets its own 60-second timeout, separate from the connection token.
                 var _m = new CancellationTokenSource(TimeSpan.FromSeconds(60));
