@@ -120,6 +120,7 @@ namespace 낣 {
         internal virtual bool Connect(System.Threading.CancellationToken t, out string? @as)
         {
             @as = default;
+            _isDisconnected = false;
 
             #region marketdata wss stream connection manager init
 
@@ -239,7 +240,7 @@ namespace 낣 {
 
             #endregion
 
-            _isDisconnected = false;
+            _isDisconnected = true;
         }
 
         internal bool TryGetBidAsk(T0 t, out double @as, out double bo)
@@ -442,7 +443,7 @@ namespace 낣 {
                 OnLog?.Invoke(LastErrorMessage, @as.Error.IsCritical);
 
                 if (@as.Error.IsCritical)
-                    _isDisconnected = false;
+                    _isDisconnected = true;
             }
         }
 
