@@ -73,9 +73,9 @@ internal class 낣냻 : 낣냀
 		HoubiGlobalDirevativeUsdtSwapMarginMode? marginMode = MarginMode;
 		if (!(marginMode == HoubiGlobalDirevativeUsdtSwapMarginMode.Cross))
 		{
-			return _perpetualSymbol.LeverageRate;
+			return _perpetualSymbol?.LeverageRate;
 		}
-		return _perpetualSymbol.CrossLeverageRate;
+		return _perpetualSymbol?.CrossLeverageRate;
 	}
 
 	protected override void 낭()
@@ -91,7 +91,7 @@ internal class 낣냻 : 낣냀
 		{
 			// Non-cross modes read the balance of the contract's base currency; when the lookup
 			// fails the balance is cleared to null.
-			if (냝냟.낒(_perpetualSymbol.BaseCurrency, out double balance))
+			if (_perpetualSymbol != null && 냝냟.낒(_perpetualSymbol.BaseCurrency, out double balance))
 			{
 				AvailableBalance = balance;
 			}
