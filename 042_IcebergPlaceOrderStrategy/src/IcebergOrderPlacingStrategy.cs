@@ -81,18 +81,20 @@ namespace IcebergPlaceOrderStrategy
                 {
                     if (token.IsCancellationRequested)
                         return;
+                    if (total >= placeOrderRequest.Quantity)
+                        break;
                     // This is cleared before placing, so events that arrive before OrderId is
                     // known are matched by symbol, account and side instead.
                     this.currentOrderId = null;
                     PlaceOrderRequestParameters orderRequest = placeOrderRequest.Clone() as PlaceOrderRequestParameters;
                     // The range is DisplayQty ± VariancePercent, using integer division, and Next
                     // excludes the upper bound. Example: 100 at 20% draws from 80 to 119. The
-                    // drawn sizes are not capped, so total can reach or pass the order quantity
-                    // before the loop ends.
+                    // drawn size is capped at the quantity still unplaced, and the loop stops
+                    // once total reaches the order quantity.
                     var quantity = this.VariancePercent == 0 ? this.DisplayQty : random.Next(this.DisplayQty * (100 - this.VariancePercent) / 100, this.DisplayQty * (100 + this.VariancePercent) / 100);
-                    orderRequest.Quantity = quantity;
+                    orderRequest.Quantity = Math.Min(quantity, placeOrderRequest.Quantity - total);
                     orderRequest.SendingSource = this.Name;
-                    total += quantity;
+                    total += orderRequest.Quantity;
                     this.Log("Place order: " + orderRequest.Message, StrategyLoggingLevel.Trading);
                     // A new completion source is created before PlaceOrder, so a history event
                     // that arrives during the call completes this slice and not the previous one.

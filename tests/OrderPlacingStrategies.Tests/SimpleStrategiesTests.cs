@@ -26,6 +26,28 @@ public class SimpleStrategiesTests
     }
 
     [Fact]
+    public void Iceberg_WithVariance_PlacesNoMoreThanTheOrderQuantity()
+    {
+        // 100 ± 99% draws a slice of 1 to 198 for an order of 101: about half the runs draw more than the order.
+        for (int run = 0; run < 12; run++)
+        {
+            var symbol = TradingMarket.AddSymbol();
+            var strategy = TradingMarket.CreateStrategy("Iceberg", ("Display quantity", 100), ("Display quantity variance (%)", 99));
+
+            var placing = TradingMarket.Run(strategy, TradingMarket.Request(symbol, Side.Buy, OrderType.Limit, 101, 99));
+            TradingMarket.WaitFor(() =>
+            {
+                foreach (var order in TradingMarket.Vendor.WorkingOrders(symbol.Id))
+                    TradingMarket.Vendor.FillOrder(order.OrderId);
+                return placing.IsCompleted;
+            }, "the iceberg run");
+
+            Assert.Equal(TradingOperationResultStatus.Success, placing.Result.Status);
+            Assert.Equal(101.0, TradingMarket.Vendor.Placed.Where(p => p.request.Symbol == symbol).Sum(p => p.request.Quantity));
+        }
+    }
+
+    [Fact]
     public void OrdersGrid_PlacesItsLadderOfLimitOrders_AndAStopLossBeyondTheLastLevel()
     {
         var symbol = TradingMarket.AddSymbol(100.5, 100.75);
