@@ -204,7 +204,7 @@ namespace SQLiteHistoryLocalStorage
                                     historyItemDoms[ticksLeft] = historyItemDom;
                                     history.Add(historyItemDom);
                                 }
-                                double key = record.GetDouble(4);
+                                double key = record.GetDouble(1);
                                 // Assigning by key means a later row with the same price key
                                 // replaces the earlier level in that profile.
                                 historyItemDom.PriceLevels[key] = new VolumeDataItem()
