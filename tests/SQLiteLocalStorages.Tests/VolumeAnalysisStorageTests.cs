@@ -67,6 +67,22 @@ public class VolumeAnalysisStorageTests
     }
 
     [Fact]
+    public void AMissingMinimumDeltaLoadsAsZeroAndKeepsTheMaximumDelta()
+    {
+        using var folder = new TempFolder();
+        var storage = new VolumeAnalysisStorage();
+        storage.Connect(folder.File("va.db"));
+        var description = new VolumeAnalysisDescription { SymbolId = "ES.CME", Period = Period.MIN1 };
+        var bar = Bar(0, 5, 12);
+        bar.Total.MinDelta = double.NaN;
+
+        storage.Save(new VolumeAnalysisInterval { Description = description, Interval = new Interval<DateTime>(T0, T0), VolumeAnalysis = [bar] });
+
+        var loaded = storage.Load(description, new Interval<DateTime>(T0, T0)).VolumeAnalysis.Single().Total;
+        Assert.Equal((0d, 11d), (loaded.MinDelta, loaded.MaxDelta));
+    }
+
+    [Fact]
     public void SavingARangeAgainReplacesItsBarsAndJoinsTheStoredRanges()
     {
         using var folder = new TempFolder();

@@ -22,7 +22,7 @@ public static class DbDataRecordExtensions
             BuyVolume = record.GetDouble(startIndex++),
             SellVolume = record.GetDouble(startIndex++),
             MaxOneTradeVolume = record.GetDouble(startIndex++),
-            MinDelta = record.IsDBNull(startIndex) ? 0 : record.GetDouble(startIndex++),
+            MinDelta = record.IsDBNull(startIndex++) ? 0 : record.GetDouble(startIndex - 1),
             MaxDelta = record.IsDBNull(startIndex) ? 0 : record.GetDouble(startIndex++)
         };
     }
