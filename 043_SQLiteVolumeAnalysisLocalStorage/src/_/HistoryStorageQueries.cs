@@ -665,7 +665,7 @@ internal static class HistoryStorageQueries
             if ((items[i] as HistoryItemLevel2) is not {} level2)
                 continue;
 
-            if (i != 0 && i % 10 == 0)
+            if (parameterIndex == command.Parameters.Count)
             {
                 command.ExecuteNonQuery();
                 parameterIndex = 0;
@@ -779,7 +779,7 @@ internal static class HistoryStorageQueries
             if ((items[i] as HistoryItemTimeStatistics) is not {} statistics)
                 continue;
 
-            if (i != 0 && i % 10 == 0)
+            if (parameterIndex == command.Parameters.Count)
             {
                 command.ExecuteNonQuery();
                 parameterIndex = 0;
