@@ -883,14 +883,14 @@ public partial class LorneRix : Vendor
                 // The stored take-profit and stop-loss are compared as absolute offsets in price
                 // units. For example, 10 ticks at 0.25 must equal a stored 2.5 exactly, because
                 // the comparison is on doubles with no tolerance.
-                if (protoOrder.TakeProfit != Math.Abs(orderTpOffset))
+                if (!protoOrder.TakeProfit.HasValue || Math.Abs(protoOrder.TakeProfit.Value) != Math.Abs(orderTpOffset))
                     return TradingOperationResult.CreateError(parameters.RequestId, "To change the offsets for TakeProfit or StopLoss order, cancel the order and place a new one");
             }
 
             if (parameters.StopLoss is not null)
             {
                 var orderSlOffset = parameters.StopLoss.Price * parameters.Symbol.TickSize;
-                if (protoOrder.StopLoss != Math.Abs(orderSlOffset))
+                if (!protoOrder.StopLoss.HasValue || Math.Abs(protoOrder.StopLoss.Value) != Math.Abs(orderSlOffset))
                     return TradingOperationResult.CreateError(parameters.RequestId, "To change the offsets for TakeProfit or StopLoss order, cancel the order and place a new one");
             }
         }
@@ -1468,7 +1468,7 @@ public partial class LorneRix : Vendor
             messageOpenOrder.TakeProfit = SlTpHolder.CreateTP(basePrice + protoOrder.TakeProfit.Value, PriceMeasurement.Absolute, double.NaN, double.NaN);
 
         if (protoOrder.StopLoss.HasValue)
-            messageOpenOrder.StopLoss = SlTpHolder.CreateTP(basePrice + protoOrder.StopLoss.Value, PriceMeasurement.Absolute, double.NaN, double.NaN);
+            messageOpenOrder.StopLoss = SlTpHolder.CreateSL(basePrice + protoOrder.StopLoss.Value, PriceMeasurement.Absolute);
 
         if (!string.IsNullOrEmpty(protoOrder.OrdersGroupId))
             messageOpenOrder.GroupId = protoOrder.OrdersGroupId;
