@@ -145,7 +145,7 @@ internal class OrderStorage : 낷냭<낷낓>
                 stopLossOrder = System.Linq.Enumerable.FirstOrDefault(buyOrders, (낷낓 order) => order.OrderTypeId == a.ba.납냳());
             }
             // Take-profit and stop-loss are only attached when both are found; with just one, that
-            // order stays in the buffer.
+            // order is settled without being attached.
             if (takeProfitOrder != null && stopLossOrder != null)
             {
                 mainOrder.TakeProfit = takeProfitOrder.LimitPrice;
@@ -166,6 +166,11 @@ internal class OrderStorage : 낷냭<낷낓>
             result.Add(mainOrder);
             orders.TryAdd(mainOrder.OrderId, mainOrder);
             bufferedOrders.TryRemove(mainOrder.OrderId, out var _);
+            foreach (낷낓 groupOrder in group)
+            {
+                orders.TryAdd(groupOrder.OrderId, groupOrder);
+                bufferedOrders.TryRemove(groupOrder.OrderId, out var _);
+            }
         }
         // Buffering ends only after every group has been moved, so orders from other groups left
         // in the buffer can still be found by key.
