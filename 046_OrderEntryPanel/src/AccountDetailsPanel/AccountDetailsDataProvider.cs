@@ -322,7 +322,7 @@ namespace AccountDetailsPanel
                             switch (additionalItem.FormatingType)
                             {
                                 case AdditionalInfoItemFormatingType.Currency:
-                                    formattedValue = value is double currencyValue ? account.AccountCurrency.FormatPriceWithCurrency(currencyValue, showUnit) : null;
+                                    formattedValue = value is double currencyValue ? account.AccountCurrency?.FormatPriceWithCurrency(currencyValue, showUnit) : null;
                                     break;
                                 case AdditionalInfoItemFormatingType.Percent:
                                     formattedValue = $"{additionalItem.Value} %";
