@@ -171,13 +171,14 @@ namespace AccountOperationsPanel
             string? confirmationMessage = null;
             try
             {
-                // If BuildConfirmation throws, the exception is logged and confirmationMessage
-                // stays null, so the operation then runs without asking for confirmation.
+                // If BuildConfirmation throws, the exception is logged and the operation does
+                // not run.
                 confirmationMessage = this.SelectedOperation?.BuildConfirmation(this.operationSettingsContainer.Settings);
             }
             catch (Exception exception)
             {
                 Core.Instance.Loggers.Log(exception);    
+                return;
             }
 
             // A null message means the operation needs no confirmation and runs at once.
