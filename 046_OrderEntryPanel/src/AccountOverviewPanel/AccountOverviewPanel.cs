@@ -263,6 +263,7 @@ public class AccountOverviewPanel : TablePlugin
         if (!filteredAccounts.Any())
         {
             this.UpdateTableColumnsByLastColumnState();
+            return;
         }
 
         var additionalInfoItems = new List<AdditionalInfoItem>();
