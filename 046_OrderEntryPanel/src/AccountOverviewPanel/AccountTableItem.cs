@@ -89,13 +89,12 @@ namespace AccountOverviewPanel
         /// <inheritdoc/>
         public override TableColumnDefinition GetColumnDefinition(int columnIndex)
         {
-            // Only indexes from 500 up are reconfigured from the account's additional info here,
-            // so a mapped index between 8 and 499 keeps its hidden placeholder definition.
-            if (columnIndex >= ADDITIONAL_INFO_COLUMN_COUNT && this.additionalInfoColumns != null && this.additionalInfoColumns.TryGetValue(columnIndex, out string tag))
+            // Every mapped index from 8 up is reconfigured from the account's additional info here.
+            if (columnIndex >= BASE_COLUMNS_COUNT && this.additionalInfoColumns != null && this.additionalInfoColumns.TryGetValue(columnIndex, out string tag) &&
+                this.CurrentAccount.AdditionalInfo.TryGetItem(tag, out AdditionalInfoItem additionalItem))
             {
-                // Uses the indexer rather than TryGetItem, so a tag in the column map that this
-                // account does not carry is not skipped here the way it is in GetCellValue.
-                AdditionalInfoItem additionalItem = this.CurrentAccount.AdditionalInfo[tag];
+                // Uses TryGetItem, so a tag in the column map that this account does not carry is
+                // skipped here the same way it is in GetCellValue.
                 this.ColumnsDefinition[columnIndex].HeaderKey = loc.key(additionalItem.Id);
                 this.ColumnsDefinition[columnIndex].Visible = true;
                 this.ColumnsDefinition[columnIndex].Hidden = false;
@@ -359,7 +358,7 @@ namespace AccountOverviewPanel
                 case AdditionalInfoItemFormatingType.Money:
                     if (additionalItem.Value is double money)
                     {
-                        formattedValue = account.AccountCurrency.FormatPriceWithCurrency(money, showUnit);
+                        formattedValue = account.AccountCurrency?.FormatPriceWithCurrency(money, showUnit);
                     }
 
                     break;
