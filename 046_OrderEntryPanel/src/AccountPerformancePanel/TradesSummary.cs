@@ -89,6 +89,8 @@ namespace AccountPerformancePanel
                 Loss.Streak.Max = Math.Max(Loss.Streak.Max, Loss.Streak.Value);
                 Win.Streak.Value = 0;
             }
+            Win.Probability = (double)Win.TradesCount / Total.TradesCount;
+            Loss.Probability = (double)Loss.TradesCount / Total.TradesCount;
             // Every ratio falls back to 0 rather than infinity when its divisor is zero, for
             // example when there are no losses.
             WinLossRatio = Loss.TradesCount > 0 ? (double)Win.TradesCount / Loss.TradesCount : 0.0;
