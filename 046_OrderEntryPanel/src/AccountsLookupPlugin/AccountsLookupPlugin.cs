@@ -85,8 +85,8 @@ namespace AccountsLookupPlugin
                 {
                     if (favoriteSetting.Value is IList<SettingItem> favorites)
                     {
-                        // An entry whose value is not an Account becomes null in the list.
-                        favoriteAccounts = favorites.Select(si => si.Value as Account).ToList();
+                        // An entry whose value is not an Account is left out.
+                        favoriteAccounts = favorites.Select(si => si.Value as Account).Where(a => a != null).ToList();
                     }
                 }
 
@@ -94,7 +94,7 @@ namespace AccountsLookupPlugin
                 {
                     if (recentSetting.Value is IList<SettingItem> recent)
                     {
-                        recentAccounts = recent.Select(si => si.Value as Account).ToList();
+                        recentAccounts = recent.Select(si => si.Value as Account).Where(a => a != null).ToList();
                     }
                 }
             }
@@ -233,7 +233,7 @@ namespace AccountsLookupPlugin
                 this.Window.Invoke(() =>
                 {
                     if (this.AccountDetailsPlugin != null)
-                        this.AccountDetailsPlugin.Window.Layout.Visible = value && this.selectedAccount != null;
+                        this.AccountDetailsPlugin.Window.Layout.Visible = value && this.LookUpTree?.SelectedNode?.Tag is Account;
 
                     this.UpdatePanelWidth();
 
@@ -513,7 +513,10 @@ namespace AccountsLookupPlugin
                 Connection connection = Core.Instance.Connections[connectionId];
                 if (connection != null)
                 {
-                    this.PopulateConnectionNode(this.LookUpTree, connection, connection.BusinessObjects.Accounts.ToList());
+                    var accounts = connection.BusinessObjects.Accounts.ToList();
+                    if (this.DataObjectFilter != null)
+                        accounts = accounts.Where(a => this.DataObjectFilter(a)).ToList();
+                    this.PopulateConnectionNode(this.LookUpTree, connection, accounts);
                 }
             }
 
