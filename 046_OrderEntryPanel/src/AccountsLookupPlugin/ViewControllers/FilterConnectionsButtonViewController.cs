@@ -128,7 +128,7 @@ namespace AccountsLookupPlugin.ViewControllers
             }
             else
             {
-                foreach (var item in this.activeConnections.Keys)
+                foreach (var item in this.activeConnections.Keys.ToList())
                 {
                     this.activeConnections[item] = menuItem.IsChecked;
                 }
