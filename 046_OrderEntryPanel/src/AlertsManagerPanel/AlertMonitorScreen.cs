@@ -87,6 +87,9 @@ namespace AlertsManagerPanel
 
         public override void Dispose()
         {
+            if (this.Window != null)
+                this.Window.VisibleChangedNative -= this.WindowOnVisibleChangedNative;
+            this.timer.Dispose();
             this.View.Dispose();
             base.Dispose();
         }
