@@ -578,6 +578,10 @@ namespace BacktestOptimizePanel
                 populateTableCancelationTokenSource.Cancel();
                 populateTableCancelationTokenSource.Dispose();
             }
+            if (currentBacktestResult != null)
+            {
+                currentBacktestResult.NewLog -= BacktestResult_NewLog;
+            }
             Core.Instance.Strategies.ScriptUpdated -= Strategies_ScriptUpdated;
             if (optimizationManager != null)
             {
