@@ -238,6 +238,8 @@ namespace BacktestOptimizePanel
             if (backtestResult.State == BacktestingState.Cancelling)
                 SetBacktestingResultSate?.Invoke(BacktestingState.Cancelled);
 
+            Core.Instance.UnsubscribeFromCustomMessages(OnReciveCustomMessage, ConsoleTransportProtocol.BacktestingResultCustormMessage.MESSAGE_ID, ConsoleTransportProtocol.StrategyMetricsCustomMessage.MESSAGE_ID, ConsoleTransportProtocol.StrategyLogCustomMessage.MESSAGE_ID, CustomMessageEmulatorProgress.MESSAGE_ID, CustomMessageAllQuotesHaveBeenSent.MESSAGE_ID);
+
             ReplaceInteraction?.Invoke();
         }
 
@@ -361,13 +363,6 @@ namespace BacktestOptimizePanel
             // removed.
             var snapshotData = SnapshotData.Create(currentBacktesterConnection);
             SetBacktestingResultData?.Invoke(snapshotData);
-        }
-
-        ~BacktestingInteraction()
-        {
-            // Disposes the static service shared by all instances when any one instance is
-            // finalized.
-            historyCacheService.Dispose();
         }
     }
 }
