@@ -85,6 +85,11 @@ namespace BacktestOptimizePanel
 
         public override void Dispose()
         {
+            if (currentBacktestResult != null)
+            {
+                currentBacktestResult.ProgressUpdated -= CurrentBacktestResult_ProgressUpdated;
+                currentBacktestResult.StateChanged -= CurrentBacktestResult_StateChanged;
+            }
             progressBarViewController.Dispose();
             fromLabelViewController.Dispose();
             toLabelViewController.Dispose();
