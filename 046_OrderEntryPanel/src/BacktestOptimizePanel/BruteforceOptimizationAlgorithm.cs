@@ -77,9 +77,9 @@ public sealed class BruteforceOptimizationAlgorithm : OptimizationAlgorithmBase
 			// expanded. Example: A in 1..3 step 1, then B in 0..1 step 1 gives 3 and then 6 sets.
 			for (int i1 = parametersSets.Count, i = 0; i < i1; i++)
 			{
-				double tmpValue = item.Min + item.Increment;
+				decimal tmpValue = (decimal)item.Min + (decimal)item.Increment;
 
-				while (tmpValue <= item.Max)
+				while (tmpValue <= (decimal)item.Max)
 				{
 					// On cancel the grid is left partial, and ReportProgress is skipped.
 					if (token.IsCancellationRequested)
@@ -88,12 +88,12 @@ public sealed class BruteforceOptimizationAlgorithm : OptimizationAlgorithmBase
 					var parameters = parametersSets[i].Item2.Select(x => new OptimizationParametrValue
 					                       {
 							                       Key = x.Key,
-							                       Value = x.Key == item.Key ? tmpValue : x.Value
+							                       Value = x.Key == item.Key ? (double)tmpValue : x.Value
 					                       })
 					                                  .ToArray();
 
 					parametersSets.Add((Guid.NewGuid().ToString(), parameters));
-					tmpValue += item.Increment;
+					tmpValue += (decimal)item.Increment;
 				}
 			}
 		}
