@@ -91,10 +91,16 @@ namespace BacktestOptimizePanel.Model
             }
 
 
-            if (previousLastItem != null && !previousLastItem.Usages.Any())
+            if (previousLastItem != null)
             {
-                items.TryRemove(previousLastItem.Hash, out _);
-                previousLastItem.Remove();
+                lock (previousLastItem)
+                {
+                    if (!previousLastItem.Usages.Any())
+                    {
+                        items.TryRemove(previousLastItem.Hash, out _);
+                        previousLastItem.Remove();
+                    }
+                }
             }
 
             return item.Path;
