@@ -170,7 +170,8 @@ namespace BacktestOptimizePanel
 
         private void OptimizationManager_StateChanged(OptimizationState obj)
         {
-            UpdateOptimizationState(obj);
+            if (Visible)
+                UpdateOptimizationState(obj);
         }
 
         private void StartButtonViewController_Click(object sender, EventArgs e)
