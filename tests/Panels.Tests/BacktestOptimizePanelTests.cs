@@ -169,6 +169,20 @@ public class BacktestOptimizePanelTests
         }
     }
 
+    // Saved optimization settings (as an optimization to resume keeps them) naming an algorithm no longer offered load with
+    // the current algorithm and the saved parallelism.
+    [Fact]
+    public void Optimization_settings_naming_an_unknown_algorithm_load_with_the_current_one()
+    {
+        var settings = new OptimizationSettings
+        {
+            Settings = new List<SettingItem> { new SettingItemString("AlgorithmName", "Simulated annealing"), new SettingItemInteger("DegreeOfParallelism", 5), new SettingItemGroup("AlgorithmSettings", new List<SettingItem>()) }
+        };
+
+        Assert.Equal("Bruteforce", settings.CurrentOptimizationAlgorithm.Name);
+        Assert.Equal(5, settings.DegreeOfParallelism);
+    }
+
     /// <summary>The backtest console (Console.StarterNew of this output folder) as a child process on 127.0.0.1.</summary>
     private sealed class BacktestConsole : IDisposable
     {

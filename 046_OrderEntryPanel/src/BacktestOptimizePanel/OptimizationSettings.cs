@@ -19,7 +19,7 @@ namespace BacktestOptimizePanel
         /// <summary>
         /// Saved as the algorithm name, the parallelism and the algorithm's own settings group. On
         /// load the name must come before the group: the group is written into whichever algorithm
-        /// the name selected, and an unknown name leaves a null algorithm.
+        /// the name selected, and an unknown name keeps the current algorithm.
         /// </summary>
         public IList<SettingItem> Settings
         {
@@ -46,7 +46,7 @@ namespace BacktestOptimizePanel
                             break;
                         case SETTINGS_NAME_ALGORITHM_NAME:
                             var name = (string)setting.Value;
-                            this.CurrentOptimizationAlgorithm = AllAvailableAlgorithms.FirstOrDefault(x => x.Name == name);
+                            this.CurrentOptimizationAlgorithm = AllAvailableAlgorithms.FirstOrDefault(x => x.Name == name) ?? this.CurrentOptimizationAlgorithm;
                             break;
                         case SETTINGS_NAME_ALGORITHM_SETTINGS:
                             this.CurrentOptimizationAlgorithm.Settings = (IList<SettingItem>)setting.Value;
