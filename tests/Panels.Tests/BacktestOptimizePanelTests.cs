@@ -169,6 +169,22 @@ public class BacktestOptimizePanelTests
         }
     }
 
+    // A parameter whose Min is off its step's grid (1 to 4 by 5): each drawn value rounded to the step is 0 or 5, and
+    // the random algorithms hand out a value within the parameter's range instead.
+    [Fact]
+    public void Random_optimization_algorithms_hand_out_values_within_the_parameters_range()
+    {
+        var values = new[] { new OptimizationValueItem { Key = "Period", Min = 1, Max = 4, Increment = 5 } };
+        var swarm = new ParticleSwarmOptimizationAlgorithmMetadata { Settings = new List<SettingItem> { new SettingItemInteger("numParticles", 5), new SettingItemInteger("numOfIterations", 1) } };
+        foreach (var (algorithm, metadata) in new (OptimizationAlgorithmBase, OptimizationAlgorithmMetadata)[]
+                 { (new ParticleSwarmOptimizationAlgorithm(), swarm), (new MonteCarloOptimizationAlgorithm(), new MonteCarloOptimizationAlgorithmMetadata()), (new LasVegasOptimizationAlgorithm(), new LasVegasOptimizationAlgorithmMetadata()) })
+        {
+            algorithm.Initialize(metadata, values, CancellationToken.None, null);
+            for (int i = 0; i < 5; i++)
+                Assert.InRange(algorithm.GetParamtersForTargetCalucation(CancellationToken.None).Item2.Single().Value, 1, 4);
+        }
+    }
+
     // Saved optimization settings (as an optimization to resume keeps them) naming an algorithm no longer offered load with
     // the current algorithm and the saved parallelism.
     [Fact]

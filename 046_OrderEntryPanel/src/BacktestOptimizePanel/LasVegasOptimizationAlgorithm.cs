@@ -78,7 +78,7 @@ public sealed class LasVegasOptimizationAlgorithm : OptimizationAlgorithmBase
 			Random random = randoms[item.Key];
 			parameters.Add(new OptimizationParametrValue
 			               {
-					               Key = item.Key, Value = (item.Min + (item.Max - item.Min) * random.NextDouble()).RoundToIncrement(item.Increment)
+					               Key = item.Key, Value = Math.Max(item.Min, Math.Min(item.Max, (item.Min + (item.Max - item.Min) * random.NextDouble()).RoundToIncrement(item.Increment)))
 			               });
 		}
 

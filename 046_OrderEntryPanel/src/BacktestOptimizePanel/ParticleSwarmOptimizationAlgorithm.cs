@@ -113,6 +113,7 @@ namespace BacktestOptimizePanel
                     // Start positions are uniform in Min..Max and rounded to the parameter's
                     // increment.
                     particle.position[j] = NextDoubleInRange(values[j].Min, values[j].Max).RoundToIncrement(values[j].Increment); //position
+                    particle.position[j] = Math.Max(values[j].Min, Math.Min(values[j].Max, particle.position[j]));
                     particle.velocity[j] = NextDoubleInRange(-distance, distance).RoundToIncrement(values[j].Increment); //velocity
                 }
                 particles[i] = particle;
@@ -220,10 +221,10 @@ namespace BacktestOptimizePanel
         {
             for (int j = 0; j < p.position.Length; j++)
             {
-                // The random factors are rounded to the parameter increment. With increment 1 each
-                // factor becomes 0 or 1, so the pull toward a best point is either full or none.
-                double r_p = random.NextDouble().RoundToIncrement(values[j].Increment);
-                double r_g = random.NextDouble().RoundToIncrement(values[j].Increment);
+                // The random factors are drawn from 0..1 without rounding, so the pull toward a
+                // best point scales smoothly; only the resulting velocity is rounded below.
+                double r_p = random.NextDouble();
+                double r_g = random.NextDouble();
                 p.velocity[j] = metaData.omega * p.velocity[j] 
                     + metaData.phi_P * r_p * (p.bestPosition[j] - p.position[j])
                     + metaData.phi_G * r_g * (bestPosition[j] - p.position[j]);
