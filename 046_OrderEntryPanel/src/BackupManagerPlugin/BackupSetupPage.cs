@@ -41,7 +41,7 @@ namespace BackupManagerPlugin
             {
                 // The equality check stops the checkbox update from re-raising ValueChanged and
                 // looping through this setter.
-                if (isBackupHistoricalSymbolsCache == value)
+                if (isBackupHistoricalSymbolsCache == value && backupHistoryCheckbox.Checked == value)
                 {
                     return;
                 }
