@@ -73,7 +73,7 @@ namespace BindPanel
                 {
                     var pluginParent = prevPlugin.ParentPlugin;
 
-                    if (pluginParent.ParentPlugin is { } parentOfParent)
+                    if (pluginParent?.ParentPlugin is { } parentOfParent)
                     {
                         pluginParent = parentOfParent;
                     }
