@@ -436,7 +436,7 @@ public class DomSurfaceQuickSettingsScreen : Plugin
 		if (orderFlowSettings == null)
 			return;
 
-		if (!orderFlowSettings.TradeMarkerSize.Equals((int)tradesMarkerSizeSliderController.CurrentStep))
+		if (!orderFlowSettings.TradeMarkerSize.Equals((int)tradesMarkerSizeSliderController.CurrentValue))
 			orderFlowSettings.TradeMarkerSize = (int)tradesMarkerSizeSliderController.CurrentValue;
 	}
 
