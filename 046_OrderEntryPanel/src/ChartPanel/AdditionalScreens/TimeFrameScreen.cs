@@ -190,8 +190,8 @@ public class TimeFrameScreen : Plugin, ILocalizable
         tfSettingButtonViewController.Initialize();
         tfSettingButtonViewController.Click += TfSettingButtonViewController_Click;
         tfSettingButtonViewController.Checked = true;
-        // The lambda captures this instance, and Dispose never unsubscribes it.
-        ShowSettingsChanged += () => SetSettingsVisibility(ShowSettings);
+        // The handler is bound to this instance, and Dispose unsubscribes it.
+        ShowSettingsChanged += OnShowSettingsChanged;
         SetSettingsVisibility(ShowSettings);
     }
 
@@ -320,6 +320,7 @@ public class TimeFrameScreen : Plugin, ILocalizable
 
     public override void Dispose()
     {
+        ShowSettingsChanged -= OnShowSettingsChanged;
         settingsContainer?.Dispose();
         favoriteButtonController.Dispose();
         cancelButtonController?.Dispose();
@@ -599,6 +600,11 @@ public class TimeFrameScreen : Plugin, ILocalizable
         // The caller receives a clone, so its copy is independent of this screen's state.
         callback?.Invoke(aggregation.Clone() as HistoryAggregation, defaultRange);
         Window.Close();
+    }
+
+    private void OnShowSettingsChanged()
+    {
+        SetSettingsVisibility(ShowSettings);
     }
 
     private void SetSettingsVisibility(bool isVisible)
