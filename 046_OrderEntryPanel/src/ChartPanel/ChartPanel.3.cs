@@ -71,7 +71,7 @@ namespace ChartPanel
                 chart.CommandProcessor.IsUndoRedoAllowed = false;
                 // Refreshing is suspended until overlays, toolbar values and title are set, then
                 // released before RefreshChart so the chart redraws once with the final state. If
-                // an exception is thrown earlier, this flag is not reset.
+                // an exception is thrown earlier, the finally block resets this flag.
                 chart.Controller.SuspendRefreshChart = true;
                 symbolController?.Populate();
                 base.Populate(args);
@@ -194,6 +194,7 @@ namespace ChartPanel
             finally
             {
                 chart.CommandProcessor.IsUndoRedoAllowed = true;
+                chart.Controller.SuspendRefreshChart = false;
             }
         }
         protected override void ExportData()
