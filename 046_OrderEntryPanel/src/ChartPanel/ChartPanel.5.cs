@@ -46,15 +46,18 @@ namespace ChartPanel
                 
                 var additional = new SettingItemSeparatorGroup(loc._("Additional"), 50);
             
-                items.Add(new SettingItemColor("SymbolDescOnChart",
-                    chart.SymbolDescOnChartRenderer.FontColor, 15)
+                if (chart != null)
                 {
-                    ColorText = loc._("Text"),
-                    WithCheckBox = true,
-                    Text = loc._("Show symbol description"),
-                    Checked = chart.SymbolDescOnChartRenderer.Visible,
-                    SeparatorGroup = additional
-                });
+                    items.Add(new SettingItemColor("SymbolDescOnChart",
+                        chart.SymbolDescOnChartRenderer.FontColor, 15)
+                    {
+                        ColorText = loc._("Text"),
+                        WithCheckBox = true,
+                        Text = loc._("Show symbol description"),
+                        Checked = chart.SymbolDescOnChartRenderer.Visible,
+                        SeparatorGroup = additional
+                    });
+                }
 
                 items.Add(new SettingItemBoolean(nameof(ShowSideBar), ShowSideBar, 20)
                 { SeparatorGroup = additional, Text = loc._("Show objects toolbar") });
@@ -65,7 +68,7 @@ namespace ChartPanel
                 items.Add(new SettingItemBoolean(nameof(ShowVABar), ShowVABar, 35)
                 { SeparatorGroup = additional, Text = loc._("Show volume analysis toolbar") });
 
-                if (chart.EndofBarRenderer != null)
+                if (chart?.EndofBarRenderer != null)
                 {
                     items.Add(new SettingItemBoolean("ShowQuickOE", chart.QuickOERenderer.Visible, 35)
                     { SeparatorGroup = additional, Text = loc._("Show Quick OE") });
@@ -201,21 +204,24 @@ namespace ChartPanel
                 items.Add(new SettingItemBoolean(nameof(EnableEventTrading), EnableEventTrading, 10)
                 { Text = loc._("Enable Event trading (depends on connection)") });
         
-                items.Add(new SettingItemDouble(
-                    $"{nameof(chart.EventTradingRenderer)}.{nameof(chart.EventTradingRenderer.OrderQuantity)}",
-                    chart.EventTradingRenderer.OrderQuantity, 20)
+                if (chart != null)
                 {
-                    Text = loc._("Quantity (lots)"),
-                    Minimum = 1,
-                    Relation = new SettingItemRelationEnability(nameof(EnableEventTrading), true)
-                });
-                items.Add(new SettingItemBoolean(
-                    "ShowEventTrading",
-                    chart.EventTradingRenderer.Visible, 30)
-                {
-                    Text = loc._("Show Event trading"),
-                    Relation = new SettingItemRelationEnability(nameof(EnableEventTrading), true)
-                });
+                    items.Add(new SettingItemDouble(
+                        $"{nameof(chart.EventTradingRenderer)}.{nameof(chart.EventTradingRenderer.OrderQuantity)}",
+                        chart.EventTradingRenderer.OrderQuantity, 20)
+                    {
+                        Text = loc._("Quantity (lots)"),
+                        Minimum = 1,
+                        Relation = new SettingItemRelationEnability(nameof(EnableEventTrading), true)
+                    });
+                    items.Add(new SettingItemBoolean(
+                        "ShowEventTrading",
+                        chart.EventTradingRenderer.Visible, 30)
+                    {
+                        Text = loc._("Show Event trading"),
+                        Relation = new SettingItemRelationEnability(nameof(EnableEventTrading), true)
+                    });
+                }
                 return items;
             }
             set
