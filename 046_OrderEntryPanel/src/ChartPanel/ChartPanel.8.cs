@@ -45,8 +45,8 @@ namespace ChartPanel
             List<OrderType> alowedOrderTypes = CurrentSymbol?.GetAlowedOrderTypes(OrderTypeUsage.Order)?.ToList();
             // Both order behaviours must be allowed for manual orders, otherwise no trading items
             // are offered at all.
-            bool hasLimitOrder = alowedOrderTypes.Exists(ot => ot.Behavior == OrderTypeBehavior.Limit);
-            bool hasStopOrder = alowedOrderTypes.Exists(ot => ot.Behavior == OrderTypeBehavior.Stop);
+            bool hasLimitOrder = alowedOrderTypes?.Exists(ot => ot.Behavior == OrderTypeBehavior.Limit) == true;
+            bool hasStopOrder = alowedOrderTypes?.Exists(ot => ot.Behavior == OrderTypeBehavior.Stop) == true;
 
             bool retVal = CheckCanTrade() && CurrentSymbol != null && alowedOrderTypes != null && hasLimitOrder && hasStopOrder;
             if (!retVal)
@@ -689,13 +689,12 @@ namespace ChartPanel
         /// </summary>
         protected double OeQuantity
         {
-            // The getter reads the live value from the order entry, while the setter compares
-            // against the last value it set, so an edit made in the order entry does not stop a
-            // later set of the same cached value from being skipped.
+            // The getter reads the live value from the order entry, and the setter skips only
+            // when both the last value it set and the live value already match.
             get => (double?)oePlugin?.GetSharedPropertyValue(SHARED_QUANTITY_PROP_NAME) ?? 0.0;
             set
             {
-                if (oeQuantity == value)
+                if (oeQuantity == value && OeQuantity == value)
                     return;
                 oeQuantity = value;
                 oePlugin?.SetSharedPropertyValue(SHARED_QUANTITY_PROP_NAME, value);
