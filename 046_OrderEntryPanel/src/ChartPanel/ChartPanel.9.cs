@@ -305,11 +305,10 @@ namespace ChartPanel
 			}
 
 			// Only DataCacheTool drawings on the chart's main instrument are moved; a null result
-			// means there is nothing to move, and the method then returns before the base rollover
-			// and the redraw run.
+			// means there is nothing to move, and the base rollover and the redraw still run.
 			var tools = this.chart.Drawings.GetAll(this.chart.Instrument)?.OfType<DataCacheTool>().ToList();
 			if (tools == null)
-				return;
+				tools = new List<DataCacheTool>();
 				
 			foreach (var tool in tools)
 			{
