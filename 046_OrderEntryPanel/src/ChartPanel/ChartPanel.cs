@@ -341,7 +341,7 @@ namespace ChartPanel
                 {
                     // Setting the same symbol again is skipped, except for options, which always
                     // go through so the change is applied again.
-                    if (symbolController.CurrentSymbol == value && symbolController.CurrentSymbol.SymbolType != SymbolType.Option)
+                    if (symbolController.CurrentSymbol == value && symbolController.CurrentSymbol?.SymbolType != SymbolType.Option)
                     {
                         return;
                     }
