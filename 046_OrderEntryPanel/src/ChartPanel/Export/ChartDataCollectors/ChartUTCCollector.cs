@@ -80,7 +80,9 @@ namespace ChartPanel.Export.ChartDataCollectors
         /// </summary>
         private string FormatUTC(DateTime dt)
         {
-            return Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone(dt).ToString("zzz", Core.Instance.TimeUtils.CultureInfo);
+            DateTime converted = Core.Instance.TimeUtils.ConvertFromUTCToSelectedTimeZone(dt);
+            TimeSpan offset = converted - dt;
+            return new DateTimeOffset(DateTime.SpecifyKind(converted, DateTimeKind.Unspecified), offset).ToString("zzz", Core.Instance.TimeUtils.CultureInfo);
         }
     }
 
