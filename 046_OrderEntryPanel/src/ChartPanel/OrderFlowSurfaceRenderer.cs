@@ -432,6 +432,11 @@ public class OrderFlowSurfaceRenderer : TradingPlatform.PresentationLayer.Render
 
         var workingOn = isBid ? data.bidDrawData : data.askDrawData;
 
+        if (AggregationMode == AggregationMode.Custom)
+        {
+            minVolume /= this.symbol.LotSize;
+        }
+
         foreach (var item in workingOn)
         {
             double y = window.PointsConverter.GetScreenY(item.Key);
@@ -550,6 +555,7 @@ public class OrderFlowSurfaceRenderer : TradingPlatform.PresentationLayer.Render
     /// </summary>
     private static Color GetGradientColor(Color color1, Color color2, double percent)
     {
+        percent = double.IsNaN(percent) ? 0d : Math.Clamp(percent, 0d, 1d);
         double aDelta = color1.A + percent * (color2.A - color1.A);
         double rDelta = color1.R + percent * (color2.R - color1.R);
         double gDelta = color1.G + percent * (color2.G - color1.G);
