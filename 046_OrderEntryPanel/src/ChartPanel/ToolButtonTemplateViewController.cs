@@ -66,7 +66,7 @@ namespace ChartPanel
             // The markup must exist before the button view controller is created and the icon
             // class is added, since both address elements inside it.
             this.BindedObject.InsertTemplate(TemplateName, $"{ToolType}:{ID_BUTTON}", this.ParentId, HtmlInsertPosition.AFTER);
-            button = new(BindedObject, ToolType.ToString());
+            button = new(BindedObject, $"{ToolType}:{ID_BUTTON}");
             // The icon element id is built from the button id, so every favourite gets its own
             // icon.
             this.BindedObject.UpdateHtml($"{ToolType}:{ID_BUTTON}:{ID_ICON}", HtmlAction.ADD_CLASS, FavoriteDrawingsManager.GetClass(ToolType));
