@@ -151,7 +151,7 @@ namespace ConnectionScreenPlugin
             }
 
             // Falls back to the first allowed connection, then to any connection. If neither
-            // exists, null reaches SelectConnectionInfo, which calls Equals on it.
+            // exists, null is passed and SelectConnectionInfo clears the selection.
             this.SelectConnectionInfo(connectionInfo ?? this.GetAllowedConnectionInfo().FirstOrDefault() ?? Core.Instance.Connections.ConnectionsInfo.FirstOrDefault(), true);
             this.UpdateRecentControllersContainer();
         }
@@ -334,7 +334,7 @@ namespace ConnectionScreenPlugin
 
         /// <summary>
         /// First clears the highlight on the old selection in both sections, then highlights and
-        /// expands the new one. Throws if connectionInfo is null.
+        /// expands the new one. A null connectionInfo clears the selection.
         /// </summary>
         private void SelectConnectionInfo(ConnectionInfo connectionInfo, bool scrollInfoView = false)
         {
@@ -350,7 +350,7 @@ namespace ConnectionScreenPlugin
                 controller.Selected = false;
             }
 
-            if (!connectionInfo.Equals(this.selectedConnectionController.ConnectionInfo))
+            if (!object.Equals(connectionInfo, this.selectedConnectionController.ConnectionInfo))
             {
                 this.selectedConnectionController.ConnectionInfo = connectionInfo;
             }
