@@ -39,7 +39,10 @@ namespace ConnectionScreenPlugin
             get
             {
                 // Oldest first.
-                return this.connectionInfoCache.Values.ToArray();
+                lock (connectionStateChangedLockKey)
+                {
+                    return this.connectionInfoCache.Values.ToArray();
+                }
             }
         }
 
@@ -50,7 +53,10 @@ namespace ConnectionScreenPlugin
         {
             get
             {
-                return this.connectionInfoCache.Count > 0;
+                lock (connectionStateChangedLockKey)
+                {
+                    return this.connectionInfoCache.Count > 0;
+                }
             }
         }
 
@@ -115,41 +121,50 @@ namespace ConnectionScreenPlugin
 
         internal void AddConnectionGroup(string groupName)
         {
-            // A reconnected group is re-keyed with a new time, so it moves to the newest end of
-            // the cache.
-            bool groupWasFound = this.connectionInfoCache.ContainsValue(groupName);
-            if (groupWasFound)
+            lock (connectionStateChangedLockKey)
             {
-                this.TryRemoveFromCache(groupName);
-            }
+                // A reconnected group is re-keyed with a new time, so it moves to the newest end of
+                // the cache.
+                bool groupWasFound = this.connectionInfoCache.ContainsValue(groupName);
+                if (groupWasFound)
+                {
+                    this.TryRemoveFromCache(groupName);
+                }
 
-            // The key is strictly greater than the last one, so new entries never overwrite
-            // earlier keys.
-            this.lastConnectionTime = this.GenerateAllowedTime();
-            this.connectionInfoCache[this.lastConnectionTime] = groupName;
-            // Only a new group can push the count past the limit. With a limit of 10, adding an
-            // 11th group drops the oldest one.
-            if (!groupWasFound && (this.connectionInfoCache.Count > this.ConnectionLimit))
-            {
-                var pair = this.connectionInfoCache.First();
-                this.connectionInfoCache.Remove(pair.Key);
+                // The key is strictly greater than the last one, so new entries never overwrite
+                // earlier keys.
+                this.lastConnectionTime = this.GenerateAllowedTime();
+                this.connectionInfoCache[this.lastConnectionTime] = groupName;
+                // Only a new group can push the count past the limit. With a limit of 10, adding an
+                // 11th group drops the oldest one.
+                if (!groupWasFound && (this.connectionInfoCache.Count > this.ConnectionLimit))
+                {
+                    var pair = this.connectionInfoCache.First();
+                    this.connectionInfoCache.Remove(pair.Key);
 
-                this.OnConnectionRemoved?.InvokeSafely(pair.Value);
-            }
+                    this.OnConnectionRemoved?.InvokeSafely(pair.Value);
+                }
 
-            if (groupWasFound)
-            {
-                this.OnConnectionModified?.InvokeSafely(groupName);
-            }
-            else
-            {
-                this.OnConnectionAdded?.InvokeSafely(groupName);
+                if (groupWasFound)
+                {
+                    this.OnConnectionModified?.InvokeSafely(groupName);
+                }
+                else
+                {
+                    this.OnConnectionAdded?.InvokeSafely(groupName);
+                }
             }
         }
 
         internal void RemoveConnectionGroup(string groupName)
         {
-            if (this.TryRemoveFromCache(groupName))
+            bool removed;
+            lock (connectionStateChangedLockKey)
+            {
+                removed = this.TryRemoveFromCache(groupName);
+            }
+
+            if (removed)
             {
                 this.OnConnectionRemoved?.InvokeSafely(groupName);
             }
@@ -163,7 +178,10 @@ namespace ConnectionScreenPlugin
                 this.connectionStateSubscribed = false;
             }
 
-            this.connectionInfoCache?.Clear();
+            lock (connectionStateChangedLockKey)
+            {
+                this.connectionInfoCache?.Clear();
+            }
         }
 
         private void Connections_ConnectionStateChanged(object sender, ConnectionStateChangedEventArgs e)
@@ -178,7 +196,13 @@ namespace ConnectionScreenPlugin
                 {
                     // Without AllowUpdateTimePosition, only groups not yet in the cache are added.
                     // Known groups keep their position.
-                    if (this.AllowUpdateTimePosition || !this.connectionInfoCache.ContainsValue(info.Group))
+                    bool known;
+                    lock (connectionStateChangedLockKey)
+                    {
+                        known = this.connectionInfoCache.ContainsValue(info.Group);
+                    }
+
+                    if (this.AllowUpdateTimePosition || !known)
                     {
                         // Runs on a background task. The events it raises therefore reach the
                         // screen off the calling thread.
@@ -250,11 +274,14 @@ namespace ConnectionScreenPlugin
                 var groupNames = new List<SettingItem>();
 
                 int count = 0;
-                foreach (var connection in this.connectionInfoCache.Values)
+                lock (connectionStateChangedLockKey)
                 {
-                    // Names are indexed oldest first, so restoring them in the same order keeps
-                    // the recency order.
-                    groupNames.Add(new SettingItemString($"GroupName#{count++}", connection));
+                    foreach (var connection in this.connectionInfoCache.Values)
+                    {
+                        // Names are indexed oldest first, so restoring them in the same order keeps
+                        // the recency order.
+                        groupNames.Add(new SettingItemString($"GroupName#{count++}", connection));
+                    }
                 }
 
                 return groupNames;
@@ -262,19 +289,22 @@ namespace ConnectionScreenPlugin
 
             set
             {
-                foreach (var item in value)
+                lock (connectionStateChangedLockKey)
                 {
-                    if (item.Name.Contains("GroupName#"))
+                    foreach (var item in value)
                     {
-                        // Each restored name gets an increasing key, preserving the saved order.
-                        this.lastConnectionTime = this.GenerateAllowedTime();
-
-                        // Check connection with name in connections list
-                        if (Core.Instance.Connections.ConnectionsInfo.FirstOrDefault(ci => ci.Group.Equals(item.Value.ToString())) != null)
+                        if (item.Name.Contains("GroupName#"))
                         {
-                            // Saved groups with no matching current connection are dropped. The
-                            // limit is not applied here.
-                            this.connectionInfoCache.Add(this.lastConnectionTime, item.Value.ToString());
+                            // Each restored name gets an increasing key, preserving the saved order.
+                            this.lastConnectionTime = this.GenerateAllowedTime();
+
+                            // Check connection with name in connections list
+                            if (Core.Instance.Connections.ConnectionsInfo.FirstOrDefault(ci => ci.Group.Equals(item.Value.ToString())) != null)
+                            {
+                                // Saved groups with no matching current connection are dropped. The
+                                // limit is not applied here.
+                                this.connectionInfoCache.Add(this.lastConnectionTime, item.Value.ToString());
+                            }
                         }
                     }
                 }
