@@ -268,6 +268,9 @@ namespace ConnectionScreenPlugin.ViewControllers
                 return;
             }
 
+            if (this.subControllers.Count == 0)
+                return;
+
             // This selects the entry above the removed one, or the first. With index -1 or 0 it
             // selects index 0. The list must not be empty here.
             this.subControllers[Math.Max(removedSubConnectionIndex - 1, 0)].Select();
