@@ -451,7 +451,7 @@ namespace ControlCenter
                     return;
                 }
             }
-            else if (haveLocalOrders)
+            else if (haveLocalOrders && !Application.Instance.AllowCloseApplicationWithoutConfirmation)
             {
                 MessageBoxParameters messageBoxParams = new MessageBoxParameters
                 {
@@ -463,9 +463,9 @@ namespace ControlCenter
                 {
                     if (obj == MessageBoxResult.Yes)
                     {
-                        // No flag is set here, so the re-entrant close runs the checks again. It
-                        // exits only if the local orders are gone by then or no other prompt
-                        // applies.
+                        // The flag lets the re-entrant close pass the local-orders and plain
+                        // confirmation checks.
+                        Application.Instance.AllowCloseApplicationWithoutConfirmation = true;
                         this.Window.Close();
                     }
                 };
