@@ -71,10 +71,10 @@ namespace ControlCenter.TickerTape
 				// The old class is removed before the new one is added, so the element never holds
 				// two colour classes.
 				if (!string.IsNullOrEmpty(this.priceColorClass))
-					this.BindedObject.UpdateHtml(this.ElementId + ":tickerPrice", HtmlAction.RemoveAttribute, this.priceColorClass);
+					this.BindedObject.UpdateHtml(this.ElementId + ":tickerPrice", HtmlAction.RemoveClass, this.priceColorClass);
 				this.priceColorClass = value;
 				if (!string.IsNullOrEmpty(value))
-					this.BindedObject.UpdateHtml(this.ElementId + ":tickerPrice", HtmlAction.SetAttribute, value);
+					this.BindedObject.UpdateHtml(this.ElementId + ":tickerPrice", HtmlAction.AddClass, value);
 			}
 		}
 
