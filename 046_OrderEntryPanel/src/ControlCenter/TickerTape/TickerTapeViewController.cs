@@ -41,6 +41,8 @@ namespace ControlCenter.TickerTape
         private readonly List<TickerTapeSymbolItemDataProvider> dataProvidersCache;
 
         private CancellationTokenSource welvanix;
+        private CancellationTokenSource runningUpdateSource;
+        private readonly object tickersLock = new object();
 
         public TickerTapeSymbolItemChangeType ChangeType { get; private set; }
 
@@ -49,30 +51,33 @@ namespace ControlCenter.TickerTape
             get => isAnimated;
             private set
             {
-                // The setter changes markup, so it runs only on a real change; setting the same
-                // value twice would insert a second clone list.
-                if (isAnimated == value)
-                    return;
-
-                isAnimated = value;
-
-                // Animation needs the clone list: the template is inserted after the left list,
-                // one item per cached data provider is built into it, and then both CSS classes
-                // are applied.
-                if (value)
+                lock (tickersLock)
                 {
-                    BindedObject.InsertTemplate(TICKERS_LIST_TEMPLATE, RIGHT_TICKERS_LIST_ID, TAPE_IN_ID, HtmlInsertPosition.AfterEnd);
-                    CreateRightTickerItems();
-                    BindedObject.UpdateHtml(ElementId, HtmlAction.AddClass, "animate");
-                    BindedObject.UpdateHtml(RIGHT_TICKERS_LIST_ID, HtmlAction.AddClass, "clone");
-                }
-                else
-                {
-                    // The clone controllers are disposed before their container element is removed
-                    // from the markup.
-                    RemoveRightTickerItems();
-                    BindedObject.UpdateHtml(ElementId, HtmlAction.RemoveClass, "animate");
-                    BindedObject.UpdateHtml(RIGHT_TICKERS_LIST_ID, HtmlAction.RemoveElement, string.Empty);
+                    // The setter changes markup, so it runs only on a real change; setting the same
+                    // value twice would insert a second clone list.
+                    if (isAnimated == value)
+                        return;
+
+                    isAnimated = value;
+
+                    // Animation needs the clone list: the template is inserted after the left list,
+                    // one item per cached data provider is built into it, and then both CSS classes
+                    // are applied.
+                    if (value)
+                    {
+                        BindedObject.InsertTemplate(TICKERS_LIST_TEMPLATE, RIGHT_TICKERS_LIST_ID, TAPE_IN_ID, HtmlInsertPosition.AfterEnd);
+                        CreateRightTickerItems();
+                        BindedObject.UpdateHtml(ElementId, HtmlAction.AddClass, "animate");
+                        BindedObject.UpdateHtml(RIGHT_TICKERS_LIST_ID, HtmlAction.AddClass, "clone");
+                    }
+                    else
+                    {
+                        // The clone controllers are disposed before their container element is removed
+                        // from the markup.
+                        RemoveRightTickerItems();
+                        BindedObject.UpdateHtml(ElementId, HtmlAction.RemoveClass, "animate");
+                        BindedObject.UpdateHtml(RIGHT_TICKERS_LIST_ID, HtmlAction.RemoveElement, string.Empty);
+                    }
                 }
             }
         }
@@ -171,6 +176,15 @@ namespace ControlCenter.TickerTape
         public override void Dispose()
         {
             StopUpdateTask();
+            lock (tickersLock)
+            {
+                foreach (var tickerTapeItem in leftTickersTapeCache)
+                    RemoveController(tickerTapeItem);
+                foreach (var tickerTapeItem in rightTickersTapeCache)
+                    RemoveController(tickerTapeItem);
+                foreach (var x in dataProvidersCache)
+                    x.Dispose();
+            }
             base.Dispose();
         }
 
@@ -221,16 +235,19 @@ namespace ControlCenter.TickerTape
 
         private void AddTickers(params Symbol[] symbols)
         {
-            foreach (var symbol in symbols)
+            lock (tickersLock)
             {
-                var dataProvider = new TickerTapeSymbolItemDataProvider(symbol);
-                // One data provider feeds both the left item and, while animating, the clone item
-                // for the same symbol.
-                dataProvidersCache.Add(dataProvider);
+                foreach (var symbol in symbols)
+                {
+                    var dataProvider = new TickerTapeSymbolItemDataProvider(symbol);
+                    // One data provider feeds both the left item and, while animating, the clone item
+                    // for the same symbol.
+                    dataProvidersCache.Add(dataProvider);
 
-                leftTickersTapeCache.Add(CreateController(dataProvider, LEFT_TICKERS_LIST_ID));
-                if (IsAnimated)
-                    rightTickersTapeCache.Add(CreateController(dataProvider, RIGHT_TICKERS_LIST_ID));
+                    leftTickersTapeCache.Add(CreateController(dataProvider, LEFT_TICKERS_LIST_ID));
+                    if (IsAnimated)
+                        rightTickersTapeCache.Add(CreateController(dataProvider, RIGHT_TICKERS_LIST_ID));
+                }
             }
 
             // Empty only when this call passed no symbols. A call with one or more symbols always
@@ -260,18 +277,21 @@ namespace ControlCenter.TickerTape
             // and cleared.
             StopUpdateTask();
 
-            foreach (var tickerTapeItem in leftTickersTapeCache)
-                RemoveController(tickerTapeItem);
+            lock (tickersLock)
+            {
+                foreach (var tickerTapeItem in leftTickersTapeCache)
+                    RemoveController(tickerTapeItem);
 
-            // This also clears the right-hand cache, so only the left cache and the providers need
-            // clearing here.
-            RemoveRightTickerItems();
+                // This also clears the right-hand cache, so only the left cache and the providers need
+                // clearing here.
+                RemoveRightTickerItems();
 
-            foreach (var x in dataProvidersCache)
-                x.Dispose();
+                foreach (var x in dataProvidersCache)
+                    x.Dispose();
 
-            dataProvidersCache.Clear();
-            leftTickersTapeCache.Clear();
+                dataProvidersCache.Clear();
+                leftTickersTapeCache.Clear();
+            }
 
             IsEmpty = true;
         }
@@ -280,7 +300,14 @@ namespace ControlCenter.TickerTape
         {
             // The token is captured now. StopUpdateTask swaps in a new source, and a loop started
             // later gets the new token, so each loop stops only through its own source.
-            var token = welvanix.Token;
+            var source = welvanix;
+            lock (tickersLock)
+            {
+                if (runningUpdateSource == source)
+                    return;
+                runningUpdateSource = source;
+            }
+            var token = source.Token;
             Task.Factory.StartNew(() =>
             {
                 while (!token.IsCancellationRequested)
@@ -292,18 +319,21 @@ namespace ControlCenter.TickerTape
                         if (dataProvidersCache.Count == 0)
                             continue;
 
-                        foreach (var tickerTapeItem in leftTickersTapeCache)
-                            tickerTapeItem.UpdateValues();
-
-                        if (IsAnimated)
+                        lock (tickersLock)
                         {
-                            // Cancellation is checked between the steps so that a stop during a
-                            // pass does not touch items that are being disposed.
-                            if (token.IsCancellationRequested)
-                                break;
-
-                            foreach (var tickerTapeItem in rightTickersTapeCache)
+                            foreach (var tickerTapeItem in leftTickersTapeCache)
                                 tickerTapeItem.UpdateValues();
+
+                            if (IsAnimated)
+                            {
+                                // Cancellation is checked between the steps so that a stop during a
+                                // pass does not touch items that are being disposed.
+                                if (token.IsCancellationRequested)
+                                    break;
+
+                                foreach (var tickerTapeItem in rightTickersTapeCache)
+                                    tickerTapeItem.UpdateValues();
+                            }
                         }
 
                         if (token.IsCancellationRequested)
