@@ -90,6 +90,7 @@ namespace CorrelationMatrixPanel
                     }
                     catch (Exception ex)
                     {
+                        loadingSymbols.Add(symbol);
                         Core.Instance.Loggers.Log(ex);
                     }
                 }
@@ -106,15 +107,14 @@ namespace CorrelationMatrixPanel
         }
 
         /// <summary>
-        /// With nothing pending, every loaded symbol is queued again so the whole set reloads from
+        /// Every loaded symbol is queued again with the pending ones, so the whole set reloads from
         /// scratch.
         /// </summary>
         public async Task ReLoad()
         {
             this.Stop();
 
-            if (this.NonLoadedSymbols.Count == 0)
-                this.NonLoadedSymbols = this.LoadedSymbols.ToList();
+            this.NonLoadedSymbols = this.LoadedSymbols.Concat(this.NonLoadedSymbols.Where(s => !this.LoadedSymbols.Exists(i => i.CompareTo(s) == 0))).ToList();
 
             this.LoadedSymbols.Clear();
             await Load();
