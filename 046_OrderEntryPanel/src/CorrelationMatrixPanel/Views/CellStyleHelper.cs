@@ -233,8 +233,8 @@ namespace CorrelationMatrixPanel.Views
 
             if (relation == null)
             {
-                //Set Level1 color for values outside all ranges
-                relation = this.colorRelations[0];
+                //Set the nearest level color for values outside all ranges
+                relation = Array.Find(this.colorRelations, l => value <= l.Relation.MaxRange) ?? this.colorRelations[this.colorRelations.Length - 1];
             }
             
             tcs.TextColor =  ColorToRGBAForCSS(relation.CellColor.TextColor);
