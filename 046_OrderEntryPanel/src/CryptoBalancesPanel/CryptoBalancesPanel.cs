@@ -413,6 +413,13 @@ namespace CryptoBalancesPanel
             // The table is not null-checked here, unlike the other members, so Dispose assumes
             // Initialize has run.
             this.table.SelectionChanged -= this.Table_SelectionChanged;
+
+            foreach (var cryptoAccount in this.currentAccounts)
+            {
+                cryptoAccount.BalanceUpdated -= this.CryptoAccountOnBalanceUpdated;
+            }
+
+            this.currentAccounts.Clear();
             base.Dispose();
         }
 
