@@ -214,6 +214,12 @@ namespace CumulativeDOMPanel
                 this.symbolController.Dispose();
             }
 
+            if (this.prevSymbol != null)
+            {
+                this.prevSymbol.NewLevel2 -= PrevSymbol_NewLevel2;
+                this.prevSymbol = null;
+            }
+
             if (this.volumesButtonViewController != null)
             {
                 this.volumesButtonViewController.Click -= VolumesBtnController_Click;
