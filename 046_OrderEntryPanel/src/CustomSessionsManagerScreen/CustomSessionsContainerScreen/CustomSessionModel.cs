@@ -100,8 +100,8 @@ namespace CustomSessionsManagerScreen.CustomSessionsContainerScreen
         }
 
         /// <summary>
-        /// True when the two sessions share a day and one edge of the other session falls strictly
-        /// inside this one, or when either interval equals the default. Matching edges do not
+        /// True when the two sessions share a day and their times overlap, or when either
+        /// interval equals the default. Matching edges do not
         /// count: 09:00-12:00 and 12:00-15:00 do not intersect.
         /// </summary>
         public bool IsIntersectWith(CustomSessionModel other)
@@ -116,8 +116,8 @@ namespace CustomSessionsManagerScreen.CustomSessionsContainerScreen
                 return true;
             }
 
-            // Other session opens inside this one, e.g. 09:00-12:00 against 10:00-13:00.
-            if (hasIntersectingDays && interval.From < otherInterval.From && otherInterval.From < interval.To)
+            // Sessions overlap, e.g. 09:00-12:00 against 10:00-13:00, 09:00-12:00 or 08:00-13:00.
+            if (hasIntersectingDays && interval.From < otherInterval.To && otherInterval.From < interval.To)
             {
                 return true;
             }
