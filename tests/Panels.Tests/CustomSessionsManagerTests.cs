@@ -131,6 +131,25 @@ public class CustomSessionsManagerTests
         Clear();
     }
 
+    // A loaded template's sessions are revalidated as they are edited: one moved into another's hours is an error, which
+    // keeps Save disabled (the loaded rows were not listened to, so the overlap could be saved).
+    [Fact]
+    public void Editing_a_loaded_templates_session_into_another_ones_hours_is_an_error()
+    {
+        var viewModel = new CustomSessionsContainerViewModel(_ => { }, _ => { }, _ => { }) { IsEditing = true };
+        var days = new[] { DayOfWeek.Monday };
+        viewModel.Populate(new CustomSessionsContainer("Loaded template", null, new[]
+        {
+            new CustomSession { IsActive = true, OpenOffset = TimeSpan.FromHours(9), CloseOffset = TimeSpan.FromHours(12), Days = days },
+            new CustomSession { IsActive = true, OpenOffset = TimeSpan.FromHours(13), CloseOffset = TimeSpan.FromHours(15), Days = days }
+        }, null));
+        Assert.Null(Get<string>(viewModel, "SessionsError"));
+
+        Get<ObservableCollection<CustomSessionModel>>(viewModel, "Sessions")[1].OpenTime = TimeSpan.FromHours(10);
+
+        Assert.Equal("Some sessions are intersected with each other", Get<string>(viewModel, "SessionsError"));
+    }
+
     [Fact]
     public void Overlapping_sessions_are_an_error_and_a_holiday_closes_its_day()
     {

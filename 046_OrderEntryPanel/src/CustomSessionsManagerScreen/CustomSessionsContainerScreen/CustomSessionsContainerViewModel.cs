@@ -144,6 +144,10 @@ public class CustomSessionsContainerViewModel : BindableEntity
             }));
             // A group with null holidays loads as an empty list.
             Holidays = new ObservableCollection<CustomHolidayModel>(container.Holidays?.Select(h => new CustomHolidayModel(h)) ?? []);
+            foreach (var loadedSession in Sessions)
+                loadedSession.PropertyChanged += SessionModelOnPropertyChanged;
+            foreach (var loadedHoliday in Holidays)
+                loadedHoliday.PropertyChanged += HolidayModelOnPropertyChanged;
         }
         finally
         {
@@ -218,6 +222,7 @@ public class CustomSessionsContainerViewModel : BindableEntity
         // Subscribed so edits to this row revalidate sessions; OnDeleteSession unsubscribes it
         // again.
         session.PropertyChanged += SessionModelOnPropertyChanged;
+        Validate();
     }
 
     private void OnDeleteSession(object obj)
@@ -238,6 +243,7 @@ public class CustomSessionsContainerViewModel : BindableEntity
 
         Sessions.Remove(session);
         session.PropertyChanged -= SessionModelOnPropertyChanged;
+        Validate();
     }
 
     private void SessionModelOnPropertyChanged(object sender, PropertyChangedEventArgs e)
@@ -258,6 +264,7 @@ public class CustomSessionsContainerViewModel : BindableEntity
         };
         Holidays.Add(holiday);
         holiday.PropertyChanged += HolidayModelOnPropertyChanged;
+        HolidaysError = ValidateHolidays();
     }
 
     private void OnDeleteHoliday(object obj)
@@ -276,6 +283,7 @@ public class CustomSessionsContainerViewModel : BindableEntity
 
         Holidays.Remove(holiday);
         holiday.PropertyChanged -= HolidayModelOnPropertyChanged;
+        HolidaysError = ValidateHolidays();
     }
 
     private void HolidayModelOnPropertyChanged(object sender, PropertyChangedEventArgs e)
