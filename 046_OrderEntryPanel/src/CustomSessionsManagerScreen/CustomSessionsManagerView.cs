@@ -122,11 +122,11 @@ namespace CustomSessionsManagerScreen
             {
                 var oldAssignments = assignments;
 
-                // The incoming collection is copied into a new ObservableCollection, so the view
-                // always owns the instance it subscribes to; SetValue returns false when
+                // The incoming collection is kept as is, so the view subscribes to the same
+                // instance the view model changes; SetValue returns false when
                 // ItemsEqualityComparer judges the items equal, and then nothing below runs, the
                 // old subscription stays and the table is not rebuilt.
-                if (!SetValue(ref assignments, new ObservableCollection<CustomSessionsAssignment>(value),
+                if (!SetValue(ref assignments, value,
                         CustomSessionsManagerScreen.ItemsEqualityComparer, nameof(Assignments))
                    )
                 {
@@ -708,7 +708,7 @@ namespace CustomSessionsManagerScreen
             table.SuspendDrawing = true;
             table.ClearAll();
 
-            foreach (var assignment in Assignments)
+            foreach (var assignment in Assignments ?? Enumerable.Empty<CustomSessionsAssignment>())
             {
                 AddRow(assignment);
             }
