@@ -80,13 +80,13 @@ namespace DealTicketDetailInfoPlugin
             }
             else if (args?.GetParam("PARAMETER2") is string security)
             {
-                // An empty security string falls back to the title label, and only then is
-                // description set. A non-empty string is displayed but leaves description holding
-                // whatever it had before.
+                // An empty security string falls back to the title label. Description is set to
+                // the displayed text.
                 if(string.IsNullOrEmpty(security))
                 {
-                    description = security = label;
+                    security = label;
                 }
+                description = security;
                 this.Window.Browser.UpdateHtml("deal_ticket_description_label", HtmlAction.SetContent, security);
                 this.Window.Browser.UpdateHtml("deal_ticket_description", HtmlAction.RemoveClass, "none");
             }
