@@ -65,7 +65,7 @@ namespace EditPlugin
         {
             if (!obj.IsVisibleNative)
             {
-                if (needApplyValue)
+                if (needApplyValue && this.setting != null)
                 {
                     this.callback?.Invoke(this.setting.Value);
                 }
