@@ -155,6 +155,31 @@ public class EventTradingPanelTests
         }
     }
 
+    // The Yes button buys for the account chosen in the toolbar, as the close buttons close for it (before: the symbol's
+    // default account, the connection's first).
+    [Fact]
+    public void A_strikes_yes_button_buys_for_the_account_chosen_in_the_toolbar()
+    {
+        var (panel, vendor, connection) = Open();
+        try
+        {
+            typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(vendor, [new MessageAccount { AccountId = "EVT-ACCOUNT-2", AccountName = "EVT-ACCOUNT-2", Balance = 1000 }]);
+            var call = connection.BusinessObjects.GetSymbol($"{BinaryTestVendor.UNDERLIER}-Call-105");
+            var chosen = connection.BusinessObjects.Accounts.Single(a => a != call.GetDefaultAccount());
+            panel.CurrentAccount = chosen;
+            var row = Field<Table>(panel, "table").RowsArray.Single(r => ((string)r.item.GetCellValue(0).Item1).Contains("105")).item;
+
+            typeof(EventTradingPanel.EventTradingPanel).GetMethod("Table_AfterButtonItem", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(panel, [row, 1]);
+
+            Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Placed) return vendor.Placed.Count == 1; }, 60000));
+            Assert.Equal((call.Id, chosen.Id), (vendor.Placed[0].Symbol.Id, vendor.Placed[0].Account.Id));
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     // The chart's event-trading levels buy a strike for the chart's order quantity: 0.3 of a symbol traded in steps of
     // 0.1 is a whole number of steps and is sent for the chart's account (before: 0.3 % 0.1 in doubles left a remainder
     // and the order was refused).

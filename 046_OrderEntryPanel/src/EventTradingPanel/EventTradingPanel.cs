@@ -541,6 +541,8 @@ namespace EventTradingPanel
 
         private void PlaceOrder(Symbol symbol)
         {
+            if (symbol == null) return;
+
             // Only market orders are used. A symbol that allows no market order type is ignored
             // without any message.
             OrderType orderType = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).FirstOrDefault(o => o.Behavior == OrderTypeBehavior.Market);
@@ -568,7 +570,7 @@ namespace EventTradingPanel
 
             PlaceOrderRequestParameters request = new PlaceOrderRequestParameters
             {
-                Account = symbol.GetDefaultAccount(),
+                Account = this.CurrentAccount ?? symbol.GetDefaultAccount(),
                 Symbol = symbol,
                 OrderTypeId = orderType.Id,
                 Quantity = this.orderQuantity,
