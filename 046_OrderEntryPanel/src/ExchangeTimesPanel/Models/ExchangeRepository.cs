@@ -182,7 +182,7 @@ namespace ExchangeTimesPanel.Models
                 new ExchangeInfo("Europe", "Istanbul Stock Exchange",
                     new TimeSpan(9,30,0),
                     new TimeSpan(17,30,0),
-                    new TimeZone(TimeZoneType.Local, TimeZoneInfo.FindSystemTimeZoneById("GTB Standard Time")
+                    new TimeZone(TimeZoneType.Local, TimeZoneInfo.FindSystemTimeZoneById("Turkey Standard Time")
                     )),
 
                 //Asia Stock Exchanges
