@@ -221,10 +221,10 @@ namespace ExportScreenPlugin
             if (!string.IsNullOrEmpty(filePath))
             {
                 var fileFormat = Path.GetExtension(filePath);
-                // The exporter is picked by matching the chosen file's extension exactly; First
-                // throws when no exporter has that extension, for example when the user typed a
-                // different one or the case differs.
-                var exporterName = exporters.First(exporter => exporter.Extension == fileFormat).Name;
+                // The exporter is picked by matching the chosen file's extension, ignoring case;
+                // First throws when no exporter has that extension, for example when the user typed
+                // a different one.
+                var exporterName = exporters.First(exporter => string.Equals(exporter.Extension, fileFormat, StringComparison.OrdinalIgnoreCase)).Name;
 
                 Application.Instance.SendCommand(new ApplicationCommandExport()
                 {

@@ -254,10 +254,10 @@ namespace ChartPanel.Export
                 try
                 {
                     var extension = Path.GetExtension(filePath);
-                    // The exporter is picked by file extension, e.g. ".csv" matches the service
-                    // whose Extension is ".csv"; the match includes the leading dot from
+                    // The exporter is picked by file extension, ignoring case, e.g. ".CSV" matches
+                    // the service whose Extension is ".csv"; the match includes the leading dot from
                     // Path.GetExtension.
-                    var exporter = AllowedExportServices.FirstOrDefault(exporter => exporter.Extension == extension).Name;
+                    var exporter = AllowedExportServices.FirstOrDefault(exporter => string.Equals(exporter.Extension, extension, StringComparison.OrdinalIgnoreCase)).Name;
 
                     Application.Instance.SendCommand(new ApplicationCommandExport
                     {
