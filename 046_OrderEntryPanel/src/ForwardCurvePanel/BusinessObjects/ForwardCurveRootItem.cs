@@ -54,6 +54,8 @@ namespace ForwardCurvePanel.BusinessObjects
 
         CancellationTokenSource tokenSource;
 
+        private readonly object expDatesLock = new object();
+
         public ForwardCurveRootItem(string root, string exchangeID, string connectionID)
         {
             this.Root = root;
@@ -101,8 +103,11 @@ namespace ForwardCurvePanel.BusinessObjects
                 item.SetSpotSymbol(CustomSpotSymbol);
             }
 
-            ExpDates.Add(item);
-            SortExpDates();
+            lock (expDatesLock)
+            {
+                ExpDates.Add(item);
+                SortExpDates();
+            }
             return item;
         }
 
@@ -111,7 +116,10 @@ namespace ForwardCurvePanel.BusinessObjects
             if (item == null)
                 return;
 
-            ExpDates.Remove(item);
+            lock (expDatesLock)
+            {
+                ExpDates.Remove(item);
+            }
         }
 
         public void SortExpDates()
@@ -224,21 +232,32 @@ namespace ForwardCurvePanel.BusinessObjects
                 {
                     spot = customExpDateSample.Symbol;
                 }
-                foreach (var customDate in customExpDates)
+                lock (expDatesLock)
                 {
-                    customDate.SetSymbol(spot);
+                    var oldExpDates = ExpDates;
+                    customExpDates = oldExpDates.Where(x => x.ItemType == ForwardCurveExpDateItemType.Custom).ToList();
+
+                    foreach (var customDate in customExpDates)
+                    {
+                        customDate.SetSymbol(spot);
+                    }
+
+                    customExpDates.AddRange(newExpDates);
+
+                    // The last cancellation check is made before the swap, so a cancelled run leaves
+                    // ExpDates untouched.
+                    if (token.IsCancellationRequested)
+                        return;
+
+                    ExpDates = customExpDates;
+
+                    SortExpDates();
+
+                    foreach (var oldItem in oldExpDates.Where(x => x.ItemType == ForwardCurveExpDateItemType.Real))
+                    {
+                        oldItem.Dispose();
+                    }
                 }
-
-                customExpDates.AddRange(newExpDates);
-
-                // The last cancellation check is made before the swap, so a cancelled run leaves
-                // ExpDates untouched.
-                if (token.IsCancellationRequested)
-                    return;
-
-                ExpDates = customExpDates;
-
-                SortExpDates();
                 OnReinitialize?.Invoke();
             }
             catch (Exception ex)
