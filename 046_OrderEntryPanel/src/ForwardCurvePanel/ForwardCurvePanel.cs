@@ -1554,7 +1554,7 @@ namespace ForwardCurvePanel
         /// </summary>
         private ForwardCurveExpDateItem GetForwardCurveExpDateItemByPoint()
         {
-            if (this.table.lastMoveTestInfo != null)
+            if (this.table.lastMoveTestInfo != null && this.SelectedRootItem != null)
             {
                 int index = this.table.lastMoveTestInfo.ColumnIndex;
                 index -= 3; // skip technical columns
