@@ -201,8 +201,8 @@ namespace FuturesRolloverScreen
 	                return;
                 }
 
-                // Unchecking one connection leaves IsAllConnectionsSelected as it was, so the next
-                // connection change selects everything again.
+                // Unchecking one connection clears IsAllConnectionsSelected, so the next
+                // connection change keeps the current selection.
                 if (item.Checked)
                 {
                     SelectedConnections.Add(connection);
@@ -210,7 +210,10 @@ namespace FuturesRolloverScreen
                 else
                 {
                     SelectedConnections.Remove(connection);
+                    IsAllConnectionsSelected = false;
                 }
+
+                Validate();
             }
 
             
@@ -244,9 +247,9 @@ namespace FuturesRolloverScreen
 		                    return;
 	                    }
 	                    
-                        // Every open plugin is cast to IAbleToRollover directly, so one that does
-                        // not implement it throws here and the whole rollover ends in the catch.
-                        var pluginSymbols = ((IAbleToRollover)plugin).GetUsedSymbols()?
+                        // A plugin that does not implement IAbleToRollover yields no symbols and
+                        // is skipped.
+                        var pluginSymbols = (plugin as IAbleToRollover)?.GetUsedSymbols()?
                             .Where(IsSymbolAllowedToRollover)
                             .ToArray();
 
