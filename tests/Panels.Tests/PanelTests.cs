@@ -88,6 +88,24 @@ public class PanelTests
     }
 
     [Fact]
+    public void FxCell_buy_sends_nothing_while_trading_is_strictly_disabled()
+    {
+        var symbol = TestMarket.AddSymbol("AUDUSD", 0.6600, 0.6602);
+        var panel = Open<FxCellPanel.FxCellPanel>("FxCellPanel", new PluginParameters { { PluginSettingsPredefinedKeys.SymbolParameter, symbol }, { PluginSettingsPredefinedKeys.AccountParameter, Core.Instance.Accounts.First(a => a.Id == PanelsTestVendor.ACCOUNT_ID) } });
+
+        Core.Instance.TradingStatus = TradingStatus.StrictlyDisabled;
+        try
+        {
+            Headless.Raise(panel.Window.Browser, "blueButtontext");
+        }
+        finally
+        {
+            Core.Instance.TradingStatus = TradingStatus.Allowed;
+        }
+        Assert.DoesNotContain(TestMarket.Vendor.Placed, p => p.SymbolId == symbol.Id);
+    }
+
+    [Fact]
     public void OTP_dialog_hands_the_typed_password_to_the_waiting_connection()
     {
         string received = "none";

@@ -425,6 +425,9 @@ namespace FxCellPanel
 
 		private void BuyButton_Click(object sender, EventArgs e)
 		{
+			if (Core.Instance.TradingStatus == TradingStatus.StrictlyDisabled)
+				return;
+
 			var orderType = this.GetOrderType();
 			var orderParams = this.GetOrderParams(Side.Buy, orderType);
 
