@@ -86,6 +86,35 @@ public class HistoricalSymbolsManagerTests
     }
 
     [Fact]
+    public void A_time_range_is_removed_from_the_symbol_the_dialog_was_opened_for()
+    {
+        var (screen, symbol) = OpenWithNewSymbol();
+        Import(screen, OpsMarket.Vendor.AddSymbol("SRC" + symbol.Id, 100, 101), 10);
+        var description = new HistoryDescription(symbol.Id, new HistoryAggregationTime(Period.MIN1, HistoryType.Last));
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount > 0, 60000));
+        long before = symbol.GetInfo(description).ItemsCount;
+        var open = Opened(() => Get<NativeMenuItem>(screen, "removeSelectedTimeRangeMenuItem").ExecuteAction());
+
+        // another symbol is added, and so selected, before the dialog is confirmed
+        var (_, other) = OpenWithNewSymbol();
+        Import(screen, OpsMarket.Vendor.AddSymbol("SRC" + other.Id, 100, 101), 10);
+        var otherDescription = new HistoryDescription(other.Id, description.Aggregation);
+        Assert.True(SpinWait.SpinUntil(() => other.GetInfo(otherDescription).ItemsCount > 0, 60000));
+        long otherBefore = other.GetInfo(otherDescription).ItemsCount;
+        open.Parameters.GetValue<Action<HistoryRequestParameters>>("CALLBACK")(new HistoryRequestParameters
+        {
+            Aggregation = description.Aggregation,
+            FromTime = From.AddMinutes(2),
+            ToTime = From.AddMinutes(5),
+        });
+
+        Assert.True(SpinWait.SpinUntil(() => symbol.GetInfo(description).ItemsCount < before, 30000));
+        Assert.Equal(otherBefore, other.GetInfo(otherDescription).ItemsCount);
+        Core.Instance.RemoveHistoricalSymbol(symbol);
+        Core.Instance.RemoveHistoricalSymbol(other);
+    }
+
+    [Fact]
     public void Record_real_time_stores_the_quotes_that_arrive_while_it_runs()
     {
         var (screen, symbol) = OpenWithNewSymbol();

@@ -482,6 +482,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
             // If the list is now empty, nothing is activated.
             if (this.SelectedHistoricalSymbol != null && this.SelectedHistoricalSymbol.Id == obj.Id)
             {
+                this.SelectedHistoricalSymbol = Core.Instance.HistoricalSymbols.OrderBy(x => x.Name).LastOrDefault();
                 var lastController = this.historicalSymbolsViewControllers.LastOrDefault();
                 if (lastController != null)
                 {
@@ -612,10 +613,8 @@ namespace HistoricalSymbolsManagerScreenPlugin
                     .Add("TITLE", loc._("Remove history time range"))
                     .Add("CALLBACK", new Action<HistoryRequestParameters>((historyRequestParameters) =>
                     {
-                        // The selection is read again when the dialog confirms, so the range is
-                        // removed from whatever symbol is selected at that moment. The symbol
-                        // captured when the dialog opened is not used here.
-                        HistoricalSymbol hSymbol = this.SelectedHistoricalSymbol;
+                        // The range is removed from the symbol captured when the dialog opened,
+                        // even if the selection has changed since.
                         if (hSymbol == null)
                         {
                             return;
@@ -634,7 +633,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                                         // The removed range is the From/To chosen in the setup
                                         // dialog, applied to the chosen aggregation only.
                                         var removeHistoryTask = new RemoveHistoryTask(hSymbol, historyRequestParameters.Aggregation, new Interval<DateTime>(historyRequestParameters.FromTime, historyRequestParameters.ToTime));
-                                        this.AddTask(this.SelectedHistoricalSymbol, removeHistoryTask);
+                                        this.AddTask(hSymbol, removeHistoryTask);
                                         removeHistoryTask.TaskStateChanged += state =>
                                         {
                                             switch (state)
@@ -686,7 +685,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                         Name = "HistoryImportFromFileScreenPlugin",
                         Parameters = new PluginParameters("PARAMETER", arg)
                             .Add("SYMBOL", hSymbol)
-                            .Add("CALLBACK", new Action<IHistoryDataProvider, Period, HistoryType>(this.ImportFromFileCallBack)),
+                            .Add("CALLBACK", new Action<IHistoryDataProvider, Period, HistoryType>((provider, period, historyType) => this.ImportFromFileCallBack(provider, period, historyType, hSymbol))),
                     });
                 },
                 extensions = new List<string>() { ".csv" },
@@ -761,12 +760,8 @@ namespace HistoricalSymbolsManagerScreenPlugin
             return $"{historyRequestParameters.Symbol} {historyRequestParameters.Symbol.Connection.Name},  {historyRequestParameters.Aggregation}, {Core.Instance.TimeUtils.GetFormatedDateTime(historyRequestParameters.FromTime.ToSelectedTimeZone())} - {Core.Instance.TimeUtils.GetFormatedDateTime(historyRequestParameters.ToTime.ToSelectedTimeZone())}";
         }
 
-        private void ImportFromFileCallBack(IHistoryDataProvider historyDataProvider, Period period, HistoryType historyType)
+        private void ImportFromFileCallBack(IHistoryDataProvider historyDataProvider, Period period, HistoryType historyType, HistoricalSymbol hSymbol)
         {
-            // The symbol is taken at callback time, after the file dialog and the import screen
-            // have closed, so it reflects the selection at that moment.
-            HistoricalSymbol hSymbol = this.SelectedHistoricalSymbol;
-
             var newImportHistoryTask = new ImportHistoryTask(historyDataProvider, hSymbol)
             {
                 Description = "From file",
@@ -819,7 +814,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
                                 // aggregation, from the earliest stored start to the latest stored
                                 // end.
                                 var removeHistoryTask = new RemoveHistoryTask(hSymbol, tableItem.Aggregation, tableItem.DateHistoryInterval);
-                                this.AddTask(this.SelectedHistoricalSymbol, removeHistoryTask);
+                                this.AddTask(hSymbol, removeHistoryTask);
                                 removeHistoryTask.TaskStateChanged += state =>
                                 {
                                     switch (state)
