@@ -417,7 +417,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
         {
             return new MessageAsset
             {
-                Id = "0",
+                Id = "1",
                 Name = "EUR",
                 MinimumChange = 0.01
             };
