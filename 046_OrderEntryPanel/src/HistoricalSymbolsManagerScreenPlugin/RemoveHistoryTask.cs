@@ -126,8 +126,8 @@ internal sealed class RemoveHistoryTask : IHistoryProcessingTask
         {
             foreach (Interval<DateTime> segmentInterval in historyIntervals)
             {
-                // A cancelled run breaks out here, but the Done assignment after the loop is still
-                // reached.
+                // A cancelled run breaks out here, and the Done assignment after the loop is
+                // skipped.
                 if (cancellationToken.IsCancellationRequested)
                 {
                     TaskState = HistoryTaskStateEnum.Cancelled;
@@ -144,7 +144,10 @@ internal sealed class RemoveHistoryTask : IHistoryProcessingTask
                 Task.Delay(1, cancellationToken);
             }
 
-            TaskState = HistoryTaskStateEnum.Done;
+            if (!cancellationToken.IsCancellationRequested)
+            {
+                TaskState = HistoryTaskStateEnum.Done;
+            }
         }, cancellationToken);
     }
 }
