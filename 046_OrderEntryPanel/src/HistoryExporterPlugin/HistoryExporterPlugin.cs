@@ -141,8 +141,8 @@ namespace HistoryExporterPlugin
         }
 
         /// <summary>
-        /// Only the rows are detached here; the shared tasks stay in the static list and keep their
-        /// TaskStateChanged handlers pointing at this disposed instance.
+        /// Only the rows are detached here; the shared tasks stay in the static list, and the
+        /// TaskStateChanged handlers of this instance are removed from the tasks it added.
         /// </summary>
         public override void Dispose()
         {
@@ -166,6 +166,7 @@ namespace HistoryExporterPlugin
             foreach (var exportViewController in exportViewControllers)
             {
                 exportViewController!.OnRemove -= TaskViewController_OnRemove;
+                exportViewController.exportTask.TaskStateChanged -= ExportHistoryTask_TaskStateChanged;
                 exportViewController!.Dispose();
             }
 
