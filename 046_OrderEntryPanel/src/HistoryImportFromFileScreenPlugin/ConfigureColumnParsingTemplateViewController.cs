@@ -101,6 +101,7 @@ namespace HistoryImportFromFileScreenPlugin
             // An empty string clears any error mark left over from an earlier parse.
             this.parsingColumnResultViewControlller.SetError(this.CurrnetParceColumnInfo.ParsingError ? "error" : string.Empty);
             this.parsingColumnResultViewControlller.Title = this.CurrnetParceColumnInfo.Preview;
+            this.parsingColumnResultViewControlller.Text = this.CurrnetParceColumnInfo.Preview;
         }
 
         private void CurrentColumnForParceDropDownViewController_ValueChanged(ViewController viewController)
