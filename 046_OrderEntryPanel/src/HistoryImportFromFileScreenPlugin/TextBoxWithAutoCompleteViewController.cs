@@ -20,7 +20,7 @@ public class TextBoxWithAutoCompleteViewController : ComboBoxViewController
     {
         // A typed value that matches no item wins over the selection; otherwise the selected
         // item's value is returned.
-        get => this.customTextValue ?? base.SelectedItem.Value as string;
+        get => this.customTextValue ?? base.SelectedItem?.Value as string;
         set
         {
             // Free text equal to an item title selects that item instead of keeping it as custom
