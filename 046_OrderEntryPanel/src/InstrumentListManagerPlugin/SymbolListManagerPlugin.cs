@@ -49,11 +49,11 @@ namespace InstrumentListManagerPlugin
         public override void Populate(PluginParameters args = null)
         {
             base.Populate(args);
-            parameters = args;
             // Without parameters the rows and the button keep their previous state, because the
             // dialog is kept in memory between openings.
-            if (parameters == null)
+            if (args == null)
                 return;
+            parameters = args;
 
             // The button is recreated on each populate so its Click handler is never attached
             // twice.
