@@ -224,7 +224,7 @@ namespace LadderViewPanelPlugins
             this.CollapseSpreadBtnController.OnMouseClick += this.OnCollapseSpreadClick;
             this.CollapseSpreadBtnController.Checked = ladder.CollapseSpread;
 
-            ((ToolBarRendererImageButtonItem)this.LockMouseTradingButtonViewController).Checked = this.ScalperControlBase.IsTradingAllowed;
+            ((ToolBarRendererImageButtonItem)this.LockMouseTradingButtonViewController).Checked = this.ladder.IsMouseTradingLocked;
             ((ToolBarRendererImageButtonItem)this.enabledKeyBoardTradingButtonItem).Checked = this.ScalperControlBase.IsKeyBoardTradingActive;
 
             this.autoCenterBehaviourController = this.ToolBarRenderer.AddItem(new ToolbarRendererComboBoxItem

@@ -89,7 +89,7 @@ namespace LadderViewPanelPlugins
 
             // Seed the toolbar checkboxes from the control's current state. The handlers below
             // only react to later changes.
-            this.LockMouseTradingButtonViewController.Checked = ScalperControlBase.IsTradingAllowed;
+            this.LockMouseTradingButtonViewController.Checked = ScalperControlBase.IsMouseTradingLocked;
             this.enabledKeyBoardTradingButtonItem.Checked = ScalperControlBase.IsKeyBoardTradingActive;
 
             ScalperControlBase.IsMouseTradingLockedChanged += this.MouseTradingLockedChanged;
