@@ -1682,6 +1682,10 @@ namespace LadderViewPanelPlugins
             // The ladder, linked panels, order entry, level-1 bar and Time and Sales all take the
             // symbol from the symbol item.
             currentSymbol = SymbolController.CurrentSymbol;
+            if (dataLatencyObserver != null)
+            {
+                dataLatencyObserver.CurrentSymbol = currentSymbol;
+            }
             ScalperControlBase.Symbol = currentSymbol;
             this.PublishLinking(LinkingScope.Symbol, currentSymbol);
 
