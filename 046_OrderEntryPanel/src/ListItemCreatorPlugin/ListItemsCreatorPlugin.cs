@@ -173,9 +173,9 @@ namespace ListItemCreatorPlugin
 
         public override void OnKeyDown(NativeKeyEventArgs ev)
         {
-            // Enter saves as new only when the name passes validation, whatever save type is
-            // selected.
-            if (ev.Key == NativeKey.Enter && this.ValidateName())
+            // Enter saves as new only when save as new is selected and the name passes
+            // validation.
+            if (ev.Key == NativeKey.Enter && this.Type == SaveType.SaveAsNew && this.ValidateName())
             {
                 this.OnSaveClick();
                 ev.Handled = true;
@@ -228,7 +228,10 @@ namespace ListItemCreatorPlugin
             }
 
             // Replace needs no name check, so saving is enabled even if the typed name is invalid.
-            saveController.Enabled = true;
+            if (replaceController.Checked)
+            {
+                saveController.Enabled = true;
+            }
         }
 
         private void SaveAsNewController_ValueChanged(ViewController viewController)
@@ -255,9 +258,14 @@ namespace ListItemCreatorPlugin
 
         private void OnReplaceClick()
         {
+            // Nothing to replace when no list is selected, e.g. when there were no available lists.
+            if (listController.SelectedItem == null)
+            {
+                return;
+            }
+
             try
             {
-                // Throws if no list is selected, e.g. when there were no available lists.
                 this.OnReplaceButtonHandler?.Invoke(listController.SelectedItem.Value.ToString());
             }
             catch (ArgumentException ex)
