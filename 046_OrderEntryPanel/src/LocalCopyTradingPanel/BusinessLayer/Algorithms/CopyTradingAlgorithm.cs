@@ -95,11 +95,12 @@ internal abstract class CopyTradingAlgorithm : IDisposable
     }
 
     /// <summary>
-    /// Only the request processor is stopped here; the timer is left as it is.
+    /// The request processor is stopped and the timer is disposed here.
     /// </summary>
     public virtual void Dispose()
     {
         RequestProcessor.Stop();
+        timer.Dispose();
     }
 
     protected virtual void OnTimerCallback(object state)
@@ -117,7 +118,7 @@ internal abstract class CopyTradingAlgorithm : IDisposable
             symbol = Core.Instance.GetSymbol(new GetSymbolRequestParameters
             {
                 SymbolId = parameters.SymbolComplexIdentifier.SymbolId
-            });
+            }, connectionId: dependency.ConnectionId);
         }
 
         // Throws instead of cancelling, so no cancel request is sent and nothing is logged when no
@@ -145,7 +146,7 @@ internal abstract class CopyTradingAlgorithm : IDisposable
         LocalCopyTradingDependency dependency,
         CancelAllOpenOrdersRequests.CancelAllOpenOrdersOnSymbolAndAccountRequest parameters)
     {
-        // Unlike the symbol-only variant, the fallback lookup is scoped to the follower's
+        // As in the symbol-only variant, the fallback lookup is scoped to the follower's
         // connection id.
         if (!dependency.TryGetMappedSymbol(parameters.SymbolComplexIdentifier, out Symbol symbol))
         {
