@@ -117,7 +117,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
 
             // At most one linking pass runs at a time; the field is cleared when the task ends so
             // the next tick can start another.
-            if (linkOrdersTask == null)
+            if (linkOrdersTask == null || linkOrdersTask.IsCompleted)
             {
                 linkOrdersTask = Task.Run(() =>
                     {
