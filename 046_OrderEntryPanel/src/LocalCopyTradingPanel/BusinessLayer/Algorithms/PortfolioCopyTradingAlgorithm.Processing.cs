@@ -235,10 +235,15 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
 
                     Logger.DebugLog(dependency.ToString(), $"Close position = {closeRequest} ({triggeredOrderHistory})", nameof(PlaceOrder));
 
-                    Core.Instance.TryClosePositionSynchronously(closeRequest, TimeSpan.FromSeconds(5));
+                    var closeResult = Core.Instance.TryClosePositionSynchronously(closeRequest, TimeSpan.FromSeconds(5));
 
-                    // The close request is sent with a 5-second timeout and its result is not
-                    // checked, so a failed close is not retried or raised.
+                    // The close request is sent with a 5-second timeout. A failed close is not
+                    // retried, but it is raised.
+                    if (closeResult.Status != TradingOperationResultStatus.Success)
+                    {
+                        throw new InvalidOperationException(closeResult.Message);
+                    }
+
                     return; // if trigger operation is closePosition - we must rely on it and not use any other logic
                 }
             }

@@ -545,7 +545,10 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
 
             position.Symbol.Connection.Limitation?.Wait(newParameters.Type, newParameters.CancellationToken);
 
-            Core.Instance.ClosePosition(newParameters);
+            var closePositionResult = Core.Instance.ClosePosition(newParameters);
+
+            if (closePositionResult.Status != TradingOperationResultStatus.Success)
+                throw new InvalidOperationException(closePositionResult.Message);
 
             Logger.LogTrading(
                 dependency.Connection?.Name,
