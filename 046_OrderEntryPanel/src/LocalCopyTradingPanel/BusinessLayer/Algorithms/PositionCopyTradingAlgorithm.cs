@@ -841,7 +841,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
                         if (this.positionsBefore.TryGetValue(position.Id, out var quantityBefore))
                         {
                             // Existing position — check delta
-                            if (position.Quantity - quantityBefore >= this.expectedDelta - double.Epsilon)
+                            if (position.Quantity - quantityBefore >= this.expectedDelta - this.symbol.LotStep / 2)
                             {
                                 this.AffectedPositionId = position.Id;
                                 this.completionEvent.Set();
@@ -860,7 +860,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
                     case PositionWaitMode.QuantityDecreased:
                         // A removed event also ends this mode, since a position that went away
                         // reached its target in effect.
-                        if (position.Id == this.targetPositionId && position.Quantity <= this.targetQuantity + double.Epsilon)
+                        if (position.Id == this.targetPositionId && position.Quantity <= this.targetQuantity + this.symbol.LotStep / 2)
                         {
                             this.completionEvent.Set();
                         }
