@@ -819,7 +819,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
                 foreach (var dependency in Context.ActiveDependencies)
                 {
                     if (!dependency.IsRelatedTradingObject(orderHistory))
-                        return;
+                        continue;
                                 
                     Context.UpdateOrderState(orderHistory.Id, orderHistory.Status);
                 }
