@@ -134,7 +134,7 @@ namespace LocalCopyTradingPanel.BusinessLayer.SymbolsMapping
 		/// no parent mapper.
 		/// </summary>
 		private CopyTradingSymbolsMapper(CopyTradingSymbolsMapper origin)
-			: this(((ICloneable?)origin.parentSymbolsMapper)?.Clone() as ICopyTradingSymbolsMapper)
+			: this((origin.parentSymbolsMapper as ICloneable)?.Clone() as ICopyTradingSymbolsMapper)
 		{
 			this.SetSymbolsMap(origin.originMapsCache);
 		}
