@@ -1,5 +1,6 @@
 using LocalCopyTradingPanel.BusinessLayer;
 using LocalCopyTradingPanel.BusinessLayer.SymbolsMapping;
+using LocalCopyTradingPanel.BusinessLayer.Synchronization;
 using LocalCopyTradingPanel.Misc;
 using LocalCopyTradingPanel.Models;
 using TradingPlatform.BusinessLayer;
@@ -256,6 +257,18 @@ public class LocalCopyTradingPanelTests
         Assert.True(history.TryGetRequestParameters(eurOrder, out var found));
         Assert.Same(cancelEur, found);
         Assert.False(history.TryGetRequestParameters(gbpOrder, out _));
+    }
+
+    [Fact]
+    public void Bracket_shares_trimmed_down_to_the_minimum_lot_are_still_copied()
+    {
+        var market = NewMarket();
+        var symbol = AddSymbol(market, "EURUSD"); // lot step and minimum lot 0.01
+
+        // two equal parent brackets over a follower position of 0.03: both shares round up to 0.02
+        var quantities = CopyTradingSynchronizer.CalculateQuantities([1, 1], 2, 0.03, symbol);
+
+        Assert.Equal(new[] { 0.01, 0.02 }, quantities.Order());
     }
 
     [Theory]

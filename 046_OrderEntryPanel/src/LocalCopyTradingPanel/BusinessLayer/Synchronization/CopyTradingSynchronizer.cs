@@ -866,11 +866,12 @@ internal class CopyTradingSynchronizer
         if (qtySum > totalQuantity)
         {
             var delta = qtySum - totalQuantity;
-            // The largest share must stay strictly above MinLot after the excess is removed. If it
+            // The largest share must stay at or above MinLot after the excess is removed. If it
             // cannot, the method throws, and callers catch this to skip the family.
-            if (maxQty - delta > symbol.MinLot)
+            var trimmedQty = (maxQty - delta).RoundToIncrement(symbol.LotStep);
+            if (trimmedQty >= symbol.MinLot)
             {
-                maxQty -= delta;
+                maxQty = trimmedQty;
             }
             else
             {
