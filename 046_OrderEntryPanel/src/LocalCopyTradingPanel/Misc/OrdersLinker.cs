@@ -26,8 +26,11 @@ internal class OrdersLinker : IDisposable
     public void ScheduleLinking(string parentGroupId)
     {
         // Adding to the set first makes a repeated call for the same group a no-op while it is
-        // pending; the set is touched outside the lock, so callers are expected to use one thread.
-        if (!handledOcoGroups.Add(parentGroupId)) return;
+        // pending; the set is touched under the lock, so calls may come from any thread.
+        lock (locker)
+        {
+            if (!handledOcoGroups.Add(parentGroupId)) return;
+        }
 
         var item = new OrderLinkerItem()
         {
