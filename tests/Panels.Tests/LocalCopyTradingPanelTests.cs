@@ -271,6 +271,23 @@ public class LocalCopyTradingPanelTests
         Assert.Equal(new[] { 0.01, 0.02 }, quantities.Order());
     }
 
+    [Fact]
+    public void A_flush_of_the_request_history_keeps_the_requests_of_the_last_minute()
+    {
+        var market = NewMarket();
+        var symbol = AddSymbol(market, "EURUSD");
+        var result = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = market.Master, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 1.05, Quantity = 0.1 });
+        var order = Core.Instance.GetOrderById(result.OrderId, market.Connection.Id);
+        var history = new RequestParametersHistory();
+        var modify = new ModifyOrderRequestParameters(order);
+        history.Add(modify);
+
+        history.Flush();
+
+        Assert.True(history.TryGetRequestParameters(order, out var found));
+        Assert.Same(modify, found);
+    }
+
     [Theory]
     [InlineData(CopyTradingAlgorithmType.RequestCopying)]
     [InlineData(CopyTradingAlgorithmType.PortfolioCopying)]

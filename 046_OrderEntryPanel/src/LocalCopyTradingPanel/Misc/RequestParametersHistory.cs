@@ -85,14 +85,14 @@ internal class RequestParametersHistory
 
         lock( this.locker )
         {
-            // Records are appended in time order, so the last one aged one minute or less marks
+            // Records are appended in time order, so the last one aged more than one minute marks
             // where to cut. Note that this removes that record and everything older, not
             // everything newer.
             var index =
                 this.records.FindLastIndex(
-                    r => (now - r.StoredAt) <= TimeSpan.FromMinutes( 1 ) );
+                    r => (now - r.StoredAt) > TimeSpan.FromMinutes( 1 ) );
 
-            // Nothing has aged one minute or less, so nothing is removed.
+            // Nothing has aged more than one minute, so nothing is removed.
             if( index < 0 )
                 return;
 
