@@ -60,6 +60,8 @@ public sealed class MelviRioTestServer : IDisposable
     public ConcurrentDictionary<long, OrderInfoMsg> Orders { get; } = new();
     /// <summary>The price a market order of the contract (by id) fills at.</summary>
     public ConcurrentDictionary<long, double> Prices { get; } = new();
+    /// <summary>Reset, the answers to order inserts wait until it is set again, as a slow server's do.</summary>
+    public ManualResetEventSlim OrderAnswers { get; } = new(true);
     private readonly ConcurrentDictionary<long, double> dailyPl = new();
     /// <summary>The last login request body the service got.</summary>
     public JsonNode LastLogin { get; private set; }
@@ -246,6 +248,7 @@ public sealed class MelviRioTestServer : IDisposable
                 }
                 var reply = new ServerResponseMsg();
                 reply.OrderInfoes.Add(info);
+                OrderAnswers.Wait();
                 Send(ws, reply);
                 if (info.OrderState == OrderInfoMsg.OrderStateEnum.Submitted && marketable)
                     Fill(ws, info);

@@ -114,6 +114,7 @@ public class MelviRioTests : IDisposable
         {
             Assert.True(client.Connect(CancellationToken.None, out var error), error);
             var order = new NewOrderParams { AccountId = 7001, ContractId = 55, OrderType = OrderTypeEnum.Limit, Price = 4500.25, Quantity = 2, SeqClientId = 32 };
+            server.OrderAnswers.Reset();
 
             var serverId = client.NewOrder(order, new CancellationToken(true), 1, out error);
 
@@ -122,6 +123,7 @@ public class MelviRioTests : IDisposable
         }
         finally
         {
+            server.OrderAnswers.Set();
             client.Disconnect();
         }
     }
