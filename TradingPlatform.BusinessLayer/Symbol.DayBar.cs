@@ -35,6 +35,7 @@ public partial class Symbol
         Take(dayBar.Low, v => this.Low = v);
         Take(dayBar.PreviousClose, v => this.PrevClose = v);
         Take(dayBar.Volume, v => this.Volume = v);
+        Take(dayBar.QuoteAssetVolume, v => this.QuoteAssetVolume = v);
         Take(dayBar.OpenInterest, v => this.OpenInterest = v);
         Take(dayBar.Change, v => this.Change = v);
         Take(dayBar.Bid, v => this.Bid = v);
