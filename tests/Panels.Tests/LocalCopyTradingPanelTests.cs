@@ -232,6 +232,33 @@ public class LocalCopyTradingPanelTests
         }
     }
 
+    /// <summary>Mended: the symbols mapping screen took a switched-off map with no leading symbol for valid, so its save
+    /// (enabled while there is no warning) threw with nothing stored.</summary>
+    [Fact]
+    public void The_symbols_mapping_screen_warns_of_a_map_without_a_leading_symbol()
+    {
+        var market = NewMarket(); // its connection has no symbol: a new map gets no leading symbol
+        var bot = NewBot(market, 1);
+        try
+        {
+            var botModel = new LocalCopyTradingPanel.ViewModels.LocalCopyTradingBotViewModel(_ => { });
+            botModel.Populate(bot);
+            var mapping = new LocalCopyTradingPanel.ViewModels.LocalCopySymbolsMappingViewModel(_ => { });
+            mapping.Populate(botModel);
+            CustomSessionsManagerTests.Get<System.Windows.Input.ICommand>(mapping, "AddSymbolCommand").Execute(null);
+            var map = Assert.Single(CustomSessionsManagerTests.Get<IList<SymbolMapModel>>(mapping, "Maps"));
+            var followerMaps = CustomSessionsManagerTests.Get<IList<DependencySymbolsMapsModel>>(mapping, "DependencyMaps");
+            Assert.True(SpinWait.SpinUntil(() => !map.IsLoading && followerMaps.All(d => d.Maps.All(m => !m.IsLoading)), 10000));
+            map.Enabled = false;
+
+            Assert.Contains("blank symbol", CustomSessionsManagerTests.Get<string>(mapping, "WarningText"));
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
+
     [Fact]
     public void A_cancel_all_of_one_symbol_on_an_account_is_not_taken_for_the_accounts_orders_of_other_symbols()
     {

@@ -159,16 +159,16 @@ namespace LocalCopyTradingPanel.ViewModels
                 if (this.Maps.Any(m => m.IsLoading))
                     return loc._("Loading") + "...";
 
-                // Disabled maps may have blank symbols.
-                if (this.Maps.Any(m => m.Enabled && (m.ParentSymbol is null || m.ChildSymbol is null)))
+                // Disabled maps may have a blank ChildSymbol, but every map needs a ParentSymbol.
+                if (this.Maps.Any(m => m.ParentSymbol is null || (m.Enabled && m.ChildSymbol is null)))
                     return loc._("One or more maps have blank symbol");
 
-                // Duplicates are grouped by Symbol equality, and only enabled maps count.
+                // Duplicates are grouped by ComplexId, the key used on save, and all maps count.
                 Symbol duplicationSymbol =
-                    this.Maps.Where(m => m.Enabled)
-                        .GroupBy(m => m.ParentSymbol)
+                    this.Maps
+                        .GroupBy(m => m.ParentSymbol.ComplexId)
                         .FirstOrDefault(g => g.Count() > 1)?
-                        .Key;
+                        .First().ParentSymbol;
                 if (duplicationSymbol is not null)
                     return loc._("Symbol duplication founded") + " (" + duplicationSymbol + ")";
             }
@@ -236,7 +236,7 @@ namespace LocalCopyTradingPanel.ViewModels
                 return;
             
             // Keys are the leading symbols' ComplexId. A null ParentSymbol or two maps with the
-            // same ComplexId make ToDictionary throw.
+            // same ComplexId make ToDictionary throw; Validate reports both, which disables save.
             this.botViewModel.SymbolsMap.SetSymbolsMap(this.Maps.ToDictionary(m => m.ParentSymbol.ComplexId, m => new LocalCopySymbolMap
             {
                 Enabled = m.Enabled,
