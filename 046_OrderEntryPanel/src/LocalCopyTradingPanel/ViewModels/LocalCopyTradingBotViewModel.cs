@@ -293,6 +293,9 @@ namespace LocalCopyTradingPanel.ViewModels
             // Subscribed after Add so edits on the row mark the bot changed. The Add itself is not
             // a property change of this view model.
             newDependency.PropertyChanged += DependencyOnPropertyChanged;
+
+            this.WasChanged = true;
+            this.MakeValidation();
         }
 
         private void OnDeleteDependency(object obj)
@@ -304,6 +307,9 @@ namespace LocalCopyTradingPanel.ViewModels
             this.Dependencies.Remove(model);
             // Unsubscribed so the removed row can no longer flag changes.
             model.PropertyChanged -= DependencyOnPropertyChanged;
+
+            this.WasChanged = true;
+            this.MakeValidation();
         }
 
         private void OnOpenSymbolsMappingScreen(object obj)
