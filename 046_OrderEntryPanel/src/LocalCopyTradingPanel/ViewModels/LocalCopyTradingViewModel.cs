@@ -251,6 +251,8 @@ namespace LocalCopyTradingPanel.ViewModels
         public void Dispose()
         {
             LocalCopyTradingManager.Instance.CollectionChanged -= this.InstanceOnCollectionChanged;
+            if (this.selectedBot != null)
+                this.selectedBot.NewLog -= this.BotOnNewLog;
         }
 
         private void InstanceOnCollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
