@@ -446,6 +446,15 @@ namespace MarketHeatMapPanel
 
         public override void Dispose()
         {
+            this.globalWelvanix?.Cancel();
+            this.loadingProcessor?.Stop();
+
+            if (this.loadingNotifier != null)
+            {
+                this.loadingNotifier.OnNotify -= this.LoadingNotifier_OnNotify;
+                this.loadingNotifier.OnClear -= this.LoadingNotifier_OnClear;
+            }
+
             if (this.symbolLookupButton != null)
                 this.symbolLookupButton.OnSymbolSelected -= this.SymbolLookupButton_OnSymbolSelected;
 
@@ -1053,15 +1062,17 @@ namespace MarketHeatMapPanel
         {
             this.AbortLoading();
 
+            DataContainer[] containers = this.dataCollection.Values.ToArray();
+
             this.loadingProcessor.Push(() =>
             {
-                this.loadingNotifier.Start(this.dataCollection.Values.Count, LOADING_HISTORY);
+                this.loadingNotifier.Start(containers.Length, LOADING_HISTORY);
 
                 // The token is read when the queued action runs, not when it is pushed. Because
                 // AbortLoading has already swapped in a new source by then, this pass is not
                 // cancelled by its own abort. A later ReloadHistory cancels it.
                 var welvanix = this.globalWelvanix.Token;
-                foreach (DataContainer dataContainer in this.dataCollection.Values)
+                foreach (DataContainer dataContainer in containers)
                 {
                     // On cancellation the pass returns without calling Finish or Refresh. The
                     // newer pass that caused the cancel restarts the notifier and refreshes the
