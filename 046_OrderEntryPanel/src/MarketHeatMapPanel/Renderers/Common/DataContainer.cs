@@ -122,7 +122,7 @@ namespace MarketHeatMapPanel.Renderers.Common
                     CurrentDayIndex = 0;
                     HistoricalData = history;
                 }
-                else if (history.Count > 1 && MatchDay(startDate, history[1, SeekOriginHistory.Begin]))
+                else if (history.Count > 2 && MatchDay(startDate, history[1, SeekOriginHistory.Begin]))
                 {
                     CurrentDayIndex = 1;
                     HistoricalData = history;
