@@ -212,7 +212,7 @@ namespace MarketHeatMapPanel.Renderers.TreeMarRenderer
 
                     // The sum includes hidden items, so visible cells may fill less than the whole
                     // area.
-                    var sum = items.Sum(e => Math.Abs(((BaseHeatMapViewItem)e).GetValue()));
+                    var sum = items.Sum(e => { var v = ((BaseHeatMapViewItem)e).GetValue(); return double.IsNaN(v) ? 0 : Math.Abs(v); });
 
                     foreach (var item in items)
                     {
