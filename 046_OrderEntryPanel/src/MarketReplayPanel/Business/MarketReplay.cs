@@ -233,13 +233,13 @@ namespace MarketReplayPanel.Business
                     }
                     if (connectionSettings.GetItemByName("HistoryPlayerSpeed") is SettingItemObject historyPlayerSpeed)
                     {
-                        // Only the speed mode and delay are copied into the connection settings;
-                        // DelayFrequency reaches the connection only through the
-                        // CurrentHistoryPlayerSpeed setter once it is connected.
+                        // The speed mode, delay and delay frequency are copied into the
+                        // connection settings.
                         historyPlayerSpeed.Value = new SetHistoryPlayerSpeedRequest()
                         {
                             HistoryPlayerSpeed = CurrentHistoryPlayerSpeed.HistoryPlayerSpeed,
-                            Delay = CurrentHistoryPlayerSpeed.Delay
+                            Delay = CurrentHistoryPlayerSpeed.Delay,
+                            DelayFrequency = CurrentHistoryPlayerSpeed.DelayFrequency
                         };
                     }
                     if (connectionSettings.GetItemByName("SymbolParams") is SettingItemObject symbolAdditionalParameters)
