@@ -45,6 +45,23 @@ public class PopupTests
     }
 
     [Fact]
+    public void Message_box_answers_No_to_Escape_and_Cancel_once_to_a_close_after_a_second_populate()
+    {
+        var results = new List<MessageBoxResult>();
+        var args = new MessageBoxParameters { Message = "Delete?", Buttons = MessageBoxButton.YesNo, Callback = results.Add };
+        var panel = PanelTests.Open<MessageBoxScreenPlugin.MessageBoxScreenPlugin>("MessageBoxScreenPlugin", args);
+        panel.OnKeyDown(new NativeKeyEventArgs(NativeKey.Escape));
+        Assert.Equal(MessageBoxResult.No, Assert.Single(results));
+
+        // the singleton window shown again, then closed by its header button
+        results.Clear();
+        args.Callback = results.Add;
+        panel.Populate(args);
+        Headless.RaiseEvent(panel.Window, "ClosedNative");
+        Assert.Equal(MessageBoxResult.Cancel, Assert.Single(results));
+    }
+
+    [Fact]
     public void Symbol_list_creator_adds_the_symbols_as_a_new_list_to_the_core()
     {
         var symbols = new List<Symbol> { TestMarket.AddSymbol("LST", 10, 10.1) };

@@ -95,8 +95,9 @@ namespace MessageBoxScreenPlugin
             Window.Browser.InsertTemplate("message", "messageText");
             Window.Browser.UpdateHtml("messageText:text", HtmlAction.ReplaceAll, message);
 
-            // This subscribes on every Populate, so a reused window holds one ClosedNative handler
-            // per Populate call.
+            // The handler is removed before subscribing, so a reused window holds one ClosedNative
+            // handler however often Populate is called.
+            this.Window.ClosedNative -= this.Window_ClosedNative;
             this.Window.ClosedNative += this.Window_ClosedNative;
 
             if (this.args.AdditionalErrorStrings != null)
@@ -120,10 +121,10 @@ namespace MessageBoxScreenPlugin
                 InitializeShowNextTime();
             }
 
-            // Localize must run after populateButtons has filled localizationBtns; here it runs
-            // first, so button captions are written by a later Localize call.
-            this.Localize();
+            // Localize must run after populateButtons has filled localizationBtns, so button
+            // captions are written here.
             this.populateButtons(parameters);
+            this.Localize();
 
             if (parameters.IconType != MessageBoxIconType.None)
             {
@@ -174,7 +175,7 @@ namespace MessageBoxScreenPlugin
             }
             else if (ev.Key == NativeKey.Escape)//no
             {
-                this.OnButtonClick("buttons:no button", null);
+                this.OnButtonClick("buttons:nobutton", null);
                 ev.Handled = true;
             }
             else base.OnKeyDown(ev);
