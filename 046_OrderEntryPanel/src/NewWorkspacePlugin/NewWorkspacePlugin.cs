@@ -101,8 +101,8 @@ namespace NewWorkspacePlugin
         /// </summary>
         private List<ComboItem> GetWorkspaceItems()
         {
-            // With no folder even the Blank item is absent, so CreateWorkspace would find no
-            // selection.
+            // With no folder even the Blank item is absent, so CreateWorkspace finds no selection
+            // and creates a blank workspace.
             if (!Directory.Exists(FilesHelper.PathDefaultsWorkspacesFolder))
                 return new List<ComboItem>();
 
@@ -137,7 +137,7 @@ namespace NewWorkspacePlugin
             {
                 // Blank is told apart by title, so a template file named "Blank" would also create
                 // an empty workspace.
-                if (DefaultWorkspacesDropDown.SelectedItem.Title == NewWorkspacePlugin.BLANK)
+                if (DefaultWorkspacesDropDown.SelectedItem == null || DefaultWorkspacesDropDown.SelectedItem.Title == NewWorkspacePlugin.BLANK)
                 {
                     Application.Instance.SendCommand(new ApplicationCommandCreateWorkspace() { Name = WorkspaceNameViewController.Text });
                     Application.Instance.Notifications.ShowNotification("New workspace", "created", "ok", NativeWindowDefaultPositionType.ScreenCenter);
