@@ -94,7 +94,7 @@ namespace NewsPanel
             {
                 // Disconnect and any other non-connected state only hide the feed; removing it
                 // would lose its settings.
-                if (e.NewState != ConnectionState.CONNECTED)
+                if (e.NewState != ConnectionState.CONNECTED && e.NewState != ConnectionState.RECONNECT_SUCCESS)
                 {
                     if (this.feeds.TryGetValue(connection.Id, out var feed))
                     {
