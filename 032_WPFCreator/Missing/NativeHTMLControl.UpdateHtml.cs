@@ -40,12 +40,11 @@ internal sealed partial class NativeHTMLControl
             case HtmlAction.AddCssClass:
             case HtmlAction.ClassAdd:
             case HtmlAction.AppendClass:
-                return el + $"el.classList.add({v});";
             case HtmlAction.AddCssClasses:
                 return el + $"{v}.split(' ').filter(function(c){{return c;}}).forEach(function(c){{el.classList.add(c);}});";
             case HtmlAction.RemoveClass:
             case HtmlAction.ClassRemove:
-                return el + $"el.classList.remove({v});";
+                return el + $"{v}.split(' ').filter(function(c){{return c;}}).forEach(function(c){{el.classList.remove(c);}});";
             case HtmlAction.SetClass:
             case HtmlAction.Class:
             case HtmlAction.ClassName:

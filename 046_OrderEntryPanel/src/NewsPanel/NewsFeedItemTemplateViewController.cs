@@ -82,6 +82,7 @@ namespace NewsPanel
             // The message is written on every status change, so a stale error text stays visible
             // until another error replaces it.
             this.BindedObject.UpdateHtml(this.ElementId, HtmlAction.Replace, this.newsFeed.Message ?? string.Empty);
+            this.BindedObject.UpdateHtml(this.ElementId, HtmlAction.RemoveClass, "loading error");
             switch (obj)
             {
                 case FeedLoadingStaus.Loading:
