@@ -74,8 +74,9 @@ namespace NewsPanel
                     var connection = Core.Instance.Connections[this.connectionId];
                     this.FeedSettings = connection.NewsFeedSettings.ToList();
                     // This setter itself resubscribes and raises SettingsChanged, so the code
-                    // below repeats both.
+                    // below is skipped.
                     this.Settings = currentSettings;
+                    return;
                 }
 
                 if (this.Allowed && this.Enabled)
@@ -184,7 +185,11 @@ namespace NewsPanel
                     }
                 }
 
-                this.Subscribe();
+                if (this.Allowed && this.Enabled)
+                {
+                    this.Subscribe();
+                }
+
                 this.SettingsChanged?.Invoke(this);
             }
         }
