@@ -479,7 +479,10 @@ namespace NewsPanel
 			foreach (var newsHeadline in headlines)
 			{
 				if (token.IsCancellationRequested)
+				{
+					this.table.SuspendDrawing = false;
 					return;
+				}
 				var tItem = new NewsHeadlineTableItem(newsHeadline);
 				tItems.Add(tItem);
 				var row = table.AddItem(tItem);
