@@ -34,7 +34,7 @@ namespace NotificationCenterPlugin.Model.DealTickets
                 _ => DealTicketType.Default,
             };
 
-            var ordertype = orderHistoryrty.OrderType.Name;
+            var ordertype = orderHistoryrty.OrderType?.Name;
             Header = orderHistoryrty.Status switch
             {
                 OrderStatus.Created => $"{ordertype} order created",
