@@ -257,7 +257,7 @@ namespace ObjectManagerPlugin
             OnSearch?.Invoke(Tag);
         }
 
-        private void OnActiveButtonClick(string sender, object args)
+        private void OnActiveButtonClick(object sender, object args)
         {
             OnActiveStateChanged?.Invoke(this);
         }
@@ -275,7 +275,7 @@ namespace ObjectManagerPlugin
             .Append(',')
             .Append(color.B)
             .Append(',')
-            .Append(color.A / 255m)
+            .Append((color.A / 255m).ToString(System.Globalization.CultureInfo.InvariantCulture))
             .Append(')')
             .ToString();
     }
