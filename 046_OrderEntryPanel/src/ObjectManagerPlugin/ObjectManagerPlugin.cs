@@ -170,8 +170,8 @@ namespace ObjectManagerPlugin
             // The drawing count covers only drawings that pass the current filters. The other two
             // groups count everything on the chart.
             UpdateCount(drawingsGroupId, GetVisibleDrawingControllers().Count);
-            UpdateCount(overlaysGroupId, GetOverlays(chart).Count);
-            UpdateCount(indicatorsGroupId, GetIndicators(chart).Count);
+            UpdateCount(overlaysGroupId, chart != null ? GetOverlays(chart).Count : 0);
+            UpdateCount(indicatorsGroupId, chart != null ? GetIndicators(chart).Count : 0);
 
             filterDrawingTypesButtonViewController.UpdateFilterStatus();
 
