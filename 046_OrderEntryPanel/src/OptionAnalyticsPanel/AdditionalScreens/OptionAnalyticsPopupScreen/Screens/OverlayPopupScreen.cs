@@ -93,8 +93,7 @@ namespace OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Scre
         }
 
         /// <summary>
-        /// The radioButtons list is not cleared, so disposed controllers stay in it and Populate
-        /// after this adds new ones alongside them.
+        /// The radioButtons list is emptied, so a Populate after this starts from a clean list.
         /// </summary>
         public void PrepareAndClear()
         {
@@ -111,6 +110,8 @@ namespace OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Scre
                 radioButton.ValueChanged -= OverlayChartType_ValueChanged;
                 radioButton.Dispose();
             }
+
+            radioButtons.Clear();
 
             browser.UpdateHtml(MAIN_ELEMENT_ID, HtmlAction.Visible, "false");
         }

@@ -101,8 +101,7 @@ namespace OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Scre
 
         public void PrepareAndClear()
         {
-            // seriesMenu and serieControllers are not emptied, so repopulating appends duplicate
-            // entries.
+            // seriesMenu and serieControllers are emptied, so repopulating starts from a clean list.
             this.browser.UpdateHtml(MAIN_ELEMENT_ID, HtmlAction.Text, string.Empty);
 
             if (strikeController != null)
@@ -116,6 +115,9 @@ namespace OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Scre
                 controller.CheckedChanged -= this.OptionSerie_CheckedChanged;
                 controller.Dispose();
             }
+
+            this.serieControllers.Clear();
+            this.seriesMenu.Items.Clear();
 
             this.browser.UpdateHtml(MAIN_ELEMENT_ID, HtmlAction.Visible, "false");
         }
