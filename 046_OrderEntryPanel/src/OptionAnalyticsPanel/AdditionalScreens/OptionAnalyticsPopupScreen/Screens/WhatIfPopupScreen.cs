@@ -201,6 +201,8 @@ namespace OptionAnalyticsPanel.AdditionalScreens.OptionAnalyticsPopupScreen.Scre
 				controller.Dispose();
 			}
 
+			this.lineSettingControllers.Clear();
+
 			// hide settings
 			this.browser.UpdateHtml(MAIN_ELEMENT_ID, HtmlAction.Display, "false");
 		}
