@@ -591,9 +591,9 @@ namespace OptionAnalyticsPanel.AdditionalScreens
                         {
                             // Merging adds this leg's signed quantity into the existing leg, e.g.
                             // an existing +2 plus this leg's -3 gives -1. The side of the merged
-                            // leg is taken from this leg's quantity, not from the new sum.
+                            // leg is taken from the new sum.
                             currentOpsitSideRequest.Quantity += paperItem.Request.Quantity;
-                            currentOpsitSideRequest.Side = OptionAnalyticsUtils.GetSideByQuantity(paperItem.Request.Quantity);
+                            currentOpsitSideRequest.Side = OptionAnalyticsUtils.GetSideByQuantity(currentOpsitSideRequest.Quantity);
                             this.processor.ProcessPaper(currentOpsitSideRequest, ProcessPaperAction.Replace);
 
                             // The moved leg is left at quantity zero rather than removed, and is
@@ -727,12 +727,13 @@ namespace OptionAnalyticsPanel.AdditionalScreens
         {
             if (this.columnChecker.SideColumnId == columnIndex)
             {
-                // Group Reverse flips every paper leg in the group in place. No ProcessPaper call
-                // is made here, so the processor is not told about the change.
+                // Group Reverse flips every paper leg in the group in place and sends each leg to
+                // the processor as a replace.
                 List<PaperPositionTableItem> items = this.GetPapersByGroupID(groupRow.GroupValue);
                 foreach (PaperPositionTableItem tableItem in items)
                 {
                     this.ProcessRequestSideReverseHandler(tableItem.Request);
+                    this.processor.ProcessPaper(tableItem.Request, ProcessPaperAction.Replace);
                 }
                 this.positionsTable.UpdateDisplayedRows();
             }
