@@ -198,6 +198,23 @@ public class OptionAnalyticsPanelTests
     }
 
     [Fact]
+    public void A_box_spread_puts_its_put_pair_on_the_strikes_of_its_call_pair()
+    {
+        var processor = OptionsMarket.Processor();
+        var serie = Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single();
+        processor.SelectedOptions = new Dictionary<OptionSerie, IList<Symbol>> { [serie] = Core.Instance.GetStrikes(serie) };
+
+        processor.AddOptionStrategy("Short box spread", new ShortBoxSpreadStrategy(), [serie.ExpirationDate]);
+
+        var legs = processor.PaperManager.Requests.Select(r => (r.Symbol.OptionType, r.Symbol.StrikePrice, r.Side)).ToHashSet();
+        Assert.Equal(4, legs.Count);
+        Assert.Contains((OptionType.Call, 100d, Side.Sell), legs);
+        Assert.Contains((OptionType.Call, 105d, Side.Buy), legs);
+        Assert.Contains((OptionType.Put, 105d, Side.Sell), legs);
+        Assert.Contains((OptionType.Put, 100d, Side.Buy), legs);
+    }
+
+    [Fact]
     public void Strategies_screen_lists_the_defined_strategies_and_hands_the_selected_one_to_the_panel()
     {
         var picked = new TaskCompletionSource<(string Name, OptionAnalyticsStrategyBase Strategy)>();

@@ -14,7 +14,7 @@ internal class LongBoxSpreadStrategy : OptionAnalyticsStrategyBase
         "The box spread, or long box, is a common arbitrage strategy that involves buying a bull call spread together with the corresponding bear put spread, with both vertical spreads having the same strike prices and expiration dates."
         ;
     /// <summary>
-    /// The call pair spans offsets 0 to +5 and the put pair spans 0 to -5, so both verticals are 5
+    /// The call pair and the put pair both span offsets 0 to +5, so both verticals are 5
     /// offset steps wide. Changing one width without the other alters the box's fixed payoff
     /// structure.
     /// </summary>
@@ -42,19 +42,23 @@ internal class LongBoxSpreadStrategy : OptionAnalyticsStrategyBase
             {
                 Quantity = 1,
                 Side = TradingPlatform.BusinessLayer.Side.Buy,
-                OptionType = OptionSymbolType.Put
+                OptionType = OptionSymbolType.Put,
+                ATMPriceOffset = 5
             },
             new OptionStrategyStructureItem
             {
                 Quantity = 1,
                 Side = TradingPlatform.BusinessLayer.Side.Sell,
                 OptionType = OptionSymbolType.Put,
-                ATMPriceOffset = -5
+                ATMPriceOffset = 0
             }
         ],
         Rule = new OptionStrategyStructureRule
         {
             AllowedSymbolTypes = [OptionSymbolType.Call, OptionSymbolType.Put],
+            // Puts take the calls' anchor, so both pairs sit on the same strikes when the ATM
+            // price falls between two strikes.
+            UseSameATMPrice = true
         }
     };
 

@@ -22,9 +22,9 @@ namespace OptionAnalyticsPanel.AdditionalScreens.Strategies.DefinedStrategies
             "strategy that is used when the spreads are overpriced with respect to their combined expiration value.";
 
         /// <summary>
-        /// The bought call sits Offset above the base strike and the bought put Offset below it.
-        /// For example, with an Offset of 5 and a base of 100, the bought call is at 105 and the
-        /// bought put at 95.
+        /// The call pair and the put pair both span the base strike to Offset above it. For
+        /// example, with an Offset of 5 and a base of 100, the calls are sold at 100 and bought at
+        /// 105, and the puts are sold at 105 and bought at 100.
         /// </summary>
         public override OptionStrategyStructure Structure => new()
         {
@@ -33,12 +33,13 @@ namespace OptionAnalyticsPanel.AdditionalScreens.Strategies.DefinedStrategies
             {
                 new() { Quantity=1, Side= Side.Sell, OptionType=OptionSymbolType.Call},
                 new() { Quantity=1, Side= Side.Buy, OptionType= OptionSymbolType.Call, ATMPriceOffset=Offset},
-                new() { Quantity=1, Side= Side.Sell, OptionType= OptionSymbolType.Put},
-                new() { Quantity=1, Side= Side.Buy, OptionType= OptionSymbolType.Put, ATMPriceOffset=-Offset}
+                new() { Quantity=1, Side= Side.Sell, OptionType= OptionSymbolType.Put, ATMPriceOffset=Offset},
+                new() { Quantity=1, Side= Side.Buy, OptionType= OptionSymbolType.Put}
             },
             Rule = new()
             {
                 AllowedSymbolTypes = new[] { OptionSymbolType.Call, OptionSymbolType.Put },
+                UseSameATMPrice = true
             }
         };
 
