@@ -248,6 +248,7 @@ namespace OptionAnalyticsPanel.AdditionalScreens.Strategies
             // entries from earlier builds, so the first entry may not be a node that is shown now.
             if (this.strategiesByGroupCache.Count > 0)
             {
+                this.SelectedGroup = null;
                 this.SelectNodeByName(this.strategiesByGroupCache.First().Key.Text, true);
             }
         }
@@ -277,6 +278,8 @@ namespace OptionAnalyticsPanel.AdditionalScreens.Strategies
 
         public override void Dispose()
         {
+            this.CancelationSource?.Cancel();
+
             if (this.strategyNameController != null)
             {
                 this.strategyNameController?.Dispose();
