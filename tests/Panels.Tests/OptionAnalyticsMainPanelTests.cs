@@ -68,6 +68,19 @@ public class OptionAnalyticsMainPanelTests
     }
 
     [Fact]
+    public void The_analyzer_prices_a_bought_market_call_at_the_ask()
+    {
+        var processor = OptionsMarket.Processor();
+        var market = OptionsMarket.Connection.OrderTypes.First(t => t.Behavior == OrderTypeBehavior.Market);
+        processor.ProcessPaper(new PaperModifyRequest { Symbol = Call100, Account = OptionsMarket.Account, Side = Side.Buy, Quantity = 1, OrderTypeId = market.Id });
+        var args = new object[] { processor.PricingModel, new List<PositionContainer> { new(processor.PaperManager.Requests.Single()) }, 90d, 400d, 0d, 0.05, OptionPriceType.MiddlePrice, 0d, 0d };
+        typeof(AnalyticsRenderer).GetMethod("CalculatePnL", BindingFlags.NonPublic | BindingFlags.Static)!.Invoke(null, args);
+
+        // expiring out of the money, the leg loses what it was bought for: the ask
+        Assert.Equal(-Call100.Ask, (double)args[8], 6);
+    }
+
+    [Fact]
     public void Without_an_options_licence_a_fifth_strike_is_refused()
     {
         var panel = OpenPanel();

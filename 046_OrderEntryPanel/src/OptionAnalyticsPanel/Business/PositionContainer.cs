@@ -71,9 +71,9 @@ namespace OptionAnalyticsPanel.Business
                     switch (orderType.Behavior)
                     {
                         case OrderTypeBehavior.Market:
-                            // A market Buy is valued at the bid and a Sell at the ask. A missing
+                            // A market Buy is valued at the ask and a Sell at the bid. A missing
                             // symbol or quote gives NaN.
-                            return paperRequest.Side == Side.Buy ? paperRequest.Symbol?.Bid ?? double.NaN : paperRequest.Symbol?.Ask ?? double.NaN;
+                            return paperRequest.Side == Side.Buy ? paperRequest.Symbol?.Ask ?? double.NaN : paperRequest.Symbol?.Bid ?? double.NaN;
                         case OrderTypeBehavior.Stop:
                             return paperRequest.TriggerPrice;
                         case OrderTypeBehavior.Limit:
