@@ -104,7 +104,8 @@ namespace OptionAnalyticsPanel.InnerRenderers
 
                     break;
                 case 5:
-                    rawValue = Request.Symbol.StrikePrice;
+                    if (Request.Symbol != null)
+                        rawValue = Request.Symbol.StrikePrice;
                     break;
                 case 6:
                     rawValue = Request.Side;
@@ -120,7 +121,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
                     if (Request.OrderType != null && Request.OrderType.Behavior == OrderTypeBehavior.Market)
                         price = PaperOpenPrice;
                     rawValue = price;
-                    textValue = Request.Symbol.FormatPrice(price);
+                    textValue = Request.Symbol?.FormatPrice(price) ?? string.Empty;
                     break;
                 case 9:
                     rawValue = 0d;
@@ -138,7 +139,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
                     textValue = string.Empty;
                     break;
                 case 17:
-                    var value = Request.Symbol.CalculateValue(Request.Side, GetPriceForGreeksCalculation, Request.Quantity);
+                    var value = Request.Symbol?.CalculateValue(Request.Side, GetPriceForGreeksCalculation, Request.Quantity) ?? double.NaN;
                     rawValue = value;
                     // A NaN value leaves text null, and the fallback below then shows an empty
                     // cell.
@@ -151,7 +152,7 @@ namespace OptionAnalyticsPanel.InnerRenderers
                     break;
                 case 22:
                     rawValue = Request.TriggerPrice;
-                    textValue = Request.Symbol.FormatPrice(Request.TriggerPrice);
+                    textValue = Request.Symbol?.FormatPrice(Request.TriggerPrice) ?? string.Empty;
                     break;
                 case 24:
                     rawValue = IV;
