@@ -1536,13 +1536,13 @@ public sealed class OptionAnalyticsPanel : Plugin, ILinkable, ICurrentSymbol
         this.mainPluginToolBarRenderer.Initialize();
         this.mainPluginToolBarRenderer.Padding = new NativeThickness(5, 5, 5, 0);
 
-        // This filter includes only options. Option contracts are then rejected in
+        // This filter excludes options. Option contracts are also rejected in
         // SymbolToolbarItem_ValueChanged and CurrentSymbol.
         this.mainPluginToolBarRenderer.AddItem(this.symbolToolbarItem = new ToolBarRendererSymbolItem()
         {
             Filtration = new SymbolLookupViewControllerFiltration()
             {
-                FiltrationType = SymbolLookupViewControllerFiltrationType.Include,
+                FiltrationType = SymbolLookupViewControllerFiltrationType.Exclude,
                 SymbolTypelist = new[] { SymbolType.Option }.ToList(),
             },
             ItemType = ToolBarRendererSymbolItemType.Search,
