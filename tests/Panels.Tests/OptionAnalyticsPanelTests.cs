@@ -139,6 +139,25 @@ public class OptionAnalyticsPanelTests
     }
 
     [Fact]
+    public void Option_desk_greeks_follow_a_new_interest_rate_on_the_next_tick()
+    {
+        var serie = Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single();
+        var processor = OptionsMarket.Processor();
+        var desk = new VerticalDeskRenederer(Window(), processor);
+        desk.Initialize();
+        (desk.PricingModel, desk.IVCalculationPrice, desk.InterestRatePercent) = (processor.PricingModel, OptionPriceType.MiddlePrice, 0.05);
+        desk.AddStrikesForSeries(Core.Instance.GetStrikes(serie), serie, OptionsMarket.Underlier);
+        desk.OnAsyncTimer();
+
+        desk.InterestRatePercent = 0.10;
+        desk.OnAsyncTimer();
+
+        var table = (OptionDeskVerticalTable)typeof(VerticalDeskRenederer).GetField("verticalDesk", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(desk)!;
+        var atm = table.RowsArray.Select(r => r.item).OfType<OptionDeskVerticalTableItem>().Single(r => r.StrikePrice == 100);
+        Assert.Equal(new BlackScholesPriceModel().IV(atm.CallSymbol, OptionPriceType.MiddlePrice, 0.10, 0), atm.CallIV, 6);
+    }
+
+    [Fact]
     public void Test_positions_panel_shows_a_paper_leg_with_its_position_weighted_greeks_and_places_it_through_the_core()
     {
         var processor = OptionsMarket.Processor();

@@ -370,6 +370,11 @@ namespace OptionAnalyticsPanel
 		private double putPaper;
 
 		public bool NeedRecalculateGreeks;
+		/// <summary>
+		/// Model, IV price type and rate of the last recalculation; Tick recalculates when they
+		/// change.
+		/// </summary>
+		private (PriceModel, OptionPriceType, double) greeksInputs;
 
 		public OptionDeskVerticalItemType ItemType { get; set; }
 		public Symbol Underlier { get; set; }
@@ -1107,7 +1112,18 @@ namespace OptionAnalyticsPanel
 				CallSymbol.NewQuote += CallSymbol_NewQuote;
 				CallSymbol.NewDayBar += CallSymbol_NewDayBar; 
 			}
+
+			// The greeks also follow the underlier's price, so its updates mark them too.
+			if (Underlier != null)
+			{
+				Underlier.NewLast += Underlier_NewLast;
+				Underlier.NewQuote += Underlier_NewQuote;
+			}
 		}
+
+		private void Underlier_NewLast(Symbol symbol, Last last) => NeedRecalculateGreeks = true;
+
+		private void Underlier_NewQuote(Symbol symbol, Quote quote) => NeedRecalculateGreeks = true;
 
 		/// <summary>
 		/// A new day bar changes open, high, low, change and volume, so the row refreshes at once
@@ -1168,6 +1184,12 @@ namespace OptionAnalyticsPanel
 				CallSymbol.NewQuote -= CallSymbol_NewQuote;
 				CallSymbol.NewDayBar -= CallSymbol_NewDayBar;
 			}
+
+			if (Underlier != null)
+			{
+				Underlier.NewLast -= Underlier_NewLast;
+				Underlier.NewQuote -= Underlier_NewQuote;
+			}
 		}
 
 		/// <summary>
@@ -1182,14 +1204,16 @@ namespace OptionAnalyticsPanel
 
 		/// <summary>
 		/// Greeks are recalculated only when a market data handler has raised
-		/// NeedRecalculateGreeks. IV is computed first because Delta, Gamma, Theta, Vega and Rho
+		/// NeedRecalculateGreeks or the model, IV price type or rate differs from the last
+		/// recalculation. IV is computed first because Delta, Gamma, Theta, Vega and Rho
 		/// all take it as an input. The dividend rate is fixed at zero for every leg.
 		/// </summary>
 		public void Tick(PriceModel priceModel, OptionPriceType optionPriceType, double int_Rate)
 		{
-			if (NeedRecalculateGreeks)
+			if (NeedRecalculateGreeks || greeksInputs != (priceModel, optionPriceType, int_Rate))
 			{
-				NeedRecalculateGreeks = true;
+				NeedRecalculateGreeks = false;
+				greeksInputs = (priceModel, optionPriceType, int_Rate);
 				var dividendRate = 0.0;
 				if (PutSymbol != null && priceModel.IsCalculationAllowed(PutSymbol, optionPriceType))
 				{
