@@ -189,6 +189,23 @@ public class OptionWatchlistPanelTests
     }
 
     [Fact]
+    public void Resetting_a_strategy_id_replaces_the_groups_synthetic_instead_of_leaving_the_old_one()
+    {
+        using var panel = Open();
+        panel.OnDragDrop(new NativeDragEventArgs(null, Chain.Where(s => s.StrikePrice == 95).Select(s => (object)new Dragged(s)).ToArray(), default));
+        var processor = (OptionWatchlistProcessor)panel.Processor;
+        processor.CreateCustomStrategyGroup("Straddle", Rows(panel, 2).Select(r => r.Request).ToList());
+        var group = Assert.Single(processor.StrategyGroupsByIDs.Values);
+        string old = processor.GenerateSyntheticName(group);
+
+        processor.ResetStrategyId(group.GroupId);
+
+        Assert.DoesNotContain(Core.Instance.Synthetics, s => s.Name == old);
+        Assert.Single(Core.Instance.Synthetics, s => s.Name == processor.GenerateSyntheticName(group));
+        processor.RemoveStrategy(group.GroupId);
+    }
+
+    [Fact]
     public void The_interest_rate_setting_is_a_percent_and_the_greeks_take_it_as_a_rate()
     {
         // mended: the "Interest rate, %" setting went to the processor as it was (5% as a rate of 5), where the price

@@ -190,6 +190,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
 
             // The new trading id is the first 20 characters of a GUID string, for example
             // "3f2b9c1e-7a44-4d1b-9" from "3f2b9c1e-7a44-4d1b-9e2f-0c5a6b7d8e90".
+            string oldSyntheticName = GenerateSyntheticName(optionStrategyGroup);
             optionStrategyGroup.ResetStrategyTradingId(Guid.NewGuid().ToString().Substring(0, 20));
 
             // Works on copies so the group's Requests collection is not changed while ProcessPaper
@@ -213,6 +214,13 @@ namespace OptionAnalyticsPanel.OptionWatchlist
             }
 
             SynhronizeSynthetics();
+
+            if (oldSyntheticName != GenerateSyntheticName(optionStrategyGroup))
+            {
+                Synthetic staleSynthetic = Core.Instance.Synthetics.FirstOrDefault(s => s.Name == oldSyntheticName);
+                if (staleSynthetic != null)
+                    Core.Instance.RemoveSynthetic(staleSynthetic);
+            }
         }
 
         /// <summary>
