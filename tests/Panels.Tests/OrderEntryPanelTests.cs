@@ -148,6 +148,17 @@ public class OrderEntryPanelTests
     }
 
     [Fact]
+    public void Renaming_a_template_to_a_name_in_use_loses_neither_template()
+    {
+        var cache = new OrderEntryPanel.Business.OrderEntryTemplateCache();
+        cache.AddTemplate(new OrderEntryPanel.Models.OrderEntryTemplate { Name = "Scalp" });
+        cache.AddTemplate(new OrderEntryPanel.Models.OrderEntryTemplate { Name = "Swing" });
+
+        Assert.False(cache.RenameTemplate("Scalp", "Swing"));
+        Assert.Equal(new[] { "Scalp", "Swing" }, cache.Cache.Keys.Order());
+    }
+
+    [Fact]
     public void A_refused_order_shows_the_brokers_refusal()
     {
         var symbol = NewSymbol();

@@ -92,6 +92,10 @@ namespace OrderEntryPanel.Business
 
         public bool RenameTemplate(string oldName, string newName)
         {
+            if (oldName != newName && cache.ContainsKey(newName))
+            {
+                return false;
+            }
             // Remove existing item by old name
             if (!cache.TryRemove(oldName, out OrderEntryTemplate item))
             {
