@@ -178,8 +178,9 @@ namespace OrderEntryPanel.ViewControllers.Brackets.Multiple
                 }
                 else
                 {
-                    // Without a symbol only the minimum is set, and the value is left unchanged.
+                    // Without a symbol only the minimum is set, and the value is raised to it when smaller.
                     this.qtyNumeric.Minimum = 1;
+                    this.qtyNumeric.Value = Math.Max(this.qtyNumeric.Minimum, value);
                 }
             }
             else
