@@ -353,7 +353,7 @@ namespace OrderEntryPanel.ViewControllers.Brackets.Multiple
             this.SetText(isNoOrders ? null : "No " + this.bracketsType.GetDescription() + " orders set up. Press the “Plus” button to create one");
 
             // Only percentage mode with rows is checked; quantity mode is always valid.
-            if (this.QuantityMeasurement == QuantityMeasurement.Percentage & isNoOrders)
+            if (isNoOrders && this.QuantityMeasurement == QuantityMeasurement.Percentage)
             {
                 this.IsValid = this.IsQuantityValid();
                 this.SetWarning(this.IsValid ? null : "Incorrect quantity. Should be less than 100%");
