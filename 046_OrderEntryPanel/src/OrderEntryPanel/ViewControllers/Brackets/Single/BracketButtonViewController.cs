@@ -68,10 +68,10 @@ public class BracketButtonViewController : ButtonViewController, IBracketViewCon
 		get => show;
 		set
 		{
-			// Visible is reassigned even when Show did not change, which overrides any hiding done
-			// by CheckIsAllowed.
+			// Visibility is recomputed even when Show did not change, combining Show with the
+			// checks in CheckIsAllowed.
 			SetValue(ref show, value);
-			Visible = Show;
+			CheckIsAllowed();
 		}
 	}
 
