@@ -107,7 +107,7 @@ internal sealed class OrderPlacingStrategyViewController : ViewController
 
 		// Keeps the previous selection across a repopulate by matching key strings; settings are
 		// rebuilt from the current script list because its entry may have changed.
-		ComboItem value = items.FirstOrDefault(x => x.Value.CompareTo(this.selector.SelectedItem?.Value) == 0);
+		ComboItem value = items.FirstOrDefault(x => x.Value != null && x.Value.CompareTo(this.selector.SelectedItem?.Value) == 0);
 
 		if (value != null)
 		{
