@@ -370,7 +370,7 @@ internal class PositionsAndOrdersInfoViewController : ViewController
 		var bold = font.Bold ? "bold" : "normal";
 		return $"font-family: \"{font.Name}\";" + 
 		       $"font-weight: {bold};" + 
-		       $"font-size: {font.Size}px; ";
+		       $"font-size: {font.Size.ToString(CultureInfo.InvariantCulture)}px; ";
 	}
 
 	private static string ColorToCSSColor(Color color)
