@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.DataBinding;
@@ -170,8 +171,10 @@ internal class SettingItemQuickButtonsViewController : SettingItemViewController
 		}
 
 		// Anything that does not parse as a number, such as "Clear" or a bare "+", becomes a Clear
-		// action. In that case value stays 0.
-		var hasValue = double.TryParse(buttonValue, out var value);
+		// action. In that case value stays 0. A dot is a decimal point in any locale; other text
+		// (a comma decimal under a comma locale) is still read with the current culture.
+		var hasValue = double.TryParse(buttonValue, NumberStyles.Float, CultureInfo.InvariantCulture, out var value)
+		               || double.TryParse(buttonValue, out value);
 		if (!hasValue)
 			operation = QuickButtonOperation.Clear;
 
