@@ -67,6 +67,12 @@ public class ModifyPositionViewModel : PositionViewModel
 		var type = Core.Instance.Connections[Position.ConnectionId]?.BusinessObjects?.OrderTypes?.FirstOrDefault(o => o.Behavior == behavior &&
 																				o.Usage.HasFlag(OrderTypeUsage.SLTP));
 
+		if (type == null)
+		{
+			Application.Instance.Notifications.ShowError("Order type is not set");
+			return;
+		}
+
 		if (order != null && type != null)
 		{
 			var parameters = new ModifyOrderRequestParameters(order)
