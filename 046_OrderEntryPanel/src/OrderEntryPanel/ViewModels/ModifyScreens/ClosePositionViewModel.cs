@@ -114,17 +114,18 @@ public class ClosePositionViewModel : PositionViewModel
 
 	private protected virtual void SubmitAction()
 	{
-		// Quantity is read before the null check and before the background task, so the request
-		// uses the value shown at submit time.
+		// Quantity and position are read before the null check and before the background task, so
+		// the request uses the values shown at submit time.
 		double quantityInLots = GetQuantityInLots();
-		if (Position == null)
+		var position = Position;
+		if (position == null)
 			return;
 		
 		Task.Factory.StartNew(() =>
 		{
 			Core.Instance.ClosePosition(new ClosePositionRequestParameters
 			{
-				Position = Position,
+				Position = position,
 				CloseQuantity = quantityInLots,
 				SendingSource = "Close Position Screen"
 			});

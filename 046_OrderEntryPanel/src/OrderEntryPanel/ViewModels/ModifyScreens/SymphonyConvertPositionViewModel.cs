@@ -24,14 +24,17 @@ namespace OrderEntryPanel.ViewModels.ModifyScreens
         private protected override void SubmitAction()
         {
             var quantityInLots = this.GetQuantityInLots();
+            var symbol = this.Symbol;
+            var position = this.Position;
+            var productCode = this.Product;
             // Sent on a worker thread so the custom request does not block the UI.
             Task.Run(() =>
             {
-                Core.Instance.SendCustomRequest(Symbol.ConnectionId, new ConvertPositionRequestParameters
+                Core.Instance.SendCustomRequest(symbol.ConnectionId, new ConvertPositionRequestParameters
                 {
-                    Position = Position,
+                    Position = position,
                     CloseQuantity = quantityInLots,
-                    ProductCode = Product
+                    ProductCode = productCode
                 });
             });
         }
