@@ -43,6 +43,12 @@ public class OrderEntryTestVendor : Vendor
         });
         return TradingOperationResult.CreateSuccess(parameters.RequestId, id);
     }
+
+    public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
+    {
+        this.PushMessage(new MessageCloseOrder { OrderId = parameters.OrderId });
+        return TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
+    }
 }
 
 public class OrderEntryPanelTests
@@ -144,6 +150,24 @@ public class OrderEntryPanelTests
         Assert.Equal(Side.Buy, order.Side);
         Assert.Equal(OrderType.Market, order.OrderTypeId);
         Assert.Equal(0.2, order.TotalQuantity);
+        panel.Dispose();
+    }
+
+    [Fact]
+    public void The_embedded_order_entrys_cancel_near_sell_button_cancels_the_sell_order()
+    {
+        var symbol = NewSymbol();
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        var placed = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 1.1050, Quantity = 0.1, TimeInForce = TimeInForce.Day });
+        var panel = PanelTests.Open<EmbeddedOrderEntryPanel>("EmbeddedOrderEntry");
+        panel.PluginState = PluginState.Populated;
+        panel.CurrentSymbol = symbol;
+        panel.CurrentAccount = account;
+        Assert.NotNull(Core.Instance.GetOrderById(placed.OrderId));
+
+        Click(panel, "cancel_near_selltext");
+
+        Assert.NotNull(WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) == null ? placed : null));
         panel.Dispose();
     }
 

@@ -145,7 +145,7 @@ public class EmbeddedOrderEntryView : OrderEntryView
         this.InitializeButton(out this.cancelNearBuyStopButton, window.Browser, "cancel_near_buy_stop");
         this.InitializeButton(out this.cancelFarBuyStopButton, window.Browser, "cancel_far_buy_stop");
 
-        this.InitializeButton(out this.cancelNearSellButton, window.Browser, "cancelnearsell");
+        this.InitializeButton(out this.cancelNearSellButton, window.Browser, "cancel_near_sell");
         this.InitializeButton(out this.cancelFurthesSellButton, window.Browser, "cancel_far_sell");
 
         this.InitializeButton(out this.cancelNearSellLimitButton, window.Browser, "cancel_near_sell_limit");
