@@ -129,12 +129,13 @@ public class ModifyOrderScreenView : ModifyScreenView
 
         this.Bind(this.orderTypeDropDown, "visible", "allowModifyOrderType")
             .ApplyValue();
-        // Neither selectedItem nor items calls ApplyValue here, so they take effect only when the
-        // context raises a change.
-        this.Bind(this.orderTypeDropDown, "selectedItem", "orderType")
-            .WithConvertor(new OrderTypeToComboItemConverter());
+        // Items are bound before selectedItem so the selection can match an existing item.
         this.Bind(this.orderTypeDropDown, "items", "orderTypes")
-            .WithConvertor(new OrderTypesToComboItemsConverter());
+            .WithConvertor(new OrderTypesToComboItemsConverter())
+            .ApplyValue();
+        this.Bind(this.orderTypeDropDown, "selectedItem", "orderType")
+            .WithConvertor(new OrderTypeToComboItemConverter())
+            .ApplyValue();
 
         this.Bind(this.orderTypeSettingsContainer, "settings", "additionalParameters").ApplyValue();
         this.Bind(this.orderTypeSettingsContainer, "command", "orderSettingsChangedCommand").ApplyValue();
@@ -175,26 +176,31 @@ public class ModifyOrderScreenView : ModifyScreenView
         this.Bind(controller, "show", "bracketMode")
             .WithConvertor(new BracketsModeToBooleanConverter(BracketsMode.Single))
             .ApplyValue();
-        // Only show carries ApplyValue; the rest wait for a change notification from the context.
-        this.Bind(controller, "symbol");
-        this.Bind(controller, "account");
+        // Every binding applies its current value at once and then follows context changes.
+        this.Bind(controller, "symbol").ApplyValue();
+        this.Bind(controller, "account").ApplyValue();
         // Converted from the holder collection and passed only while the controller is visible, as
         // with the multi button.
         this.Bind(controller, "bracket", bracketBindingName)
             .WithConvertor(new SlTpHolderCollectionConverter())
-            .WithPredicate(_ => controller.Visible);
-        this.Bind(controller, "orderType");
+            .WithPredicate(_ => controller.Visible)
+            .ApplyValue();
+        this.Bind(controller, "orderType").ApplyValue();
         // Side, quantity, price and trigger price are all read by key from the same
         // additionalParameters settings, so renaming a setting breaks the binding without a
         // compile error.
         this.Bind(controller, "side", "additionalParameters")
-            .WithConvertor(new OrderSettingsToValueConverter<Side>("Side"));
+            .WithConvertor(new OrderSettingsToValueConverter<Side>("Side"))
+            .ApplyValue();
         this.Bind(controller, "quantity", "additionalParameters")
-            .WithConvertor(new OrderSettingsToValueConverter<double>("Quantity"));
+            .WithConvertor(new OrderSettingsToValueConverter<double>("Quantity"))
+            .ApplyValue();
         this.Bind(controller, "price", "additionalParameters")
-            .WithConvertor(new OrderSettingsToValueConverter<double>("Price"));
+            .WithConvertor(new OrderSettingsToValueConverter<double>("Price"))
+            .ApplyValue();
         this.Bind(controller, "triggerPrice", "additionalParameters")
-            .WithConvertor(new OrderSettingsToValueConverter<double>("TriggerPrice"));
+            .WithConvertor(new OrderSettingsToValueConverter<double>("TriggerPrice"))
+            .ApplyValue();
     }
 
     public override void OnTimerTick()
