@@ -65,9 +65,9 @@ namespace OrderEntryPanel.Views
             Bind(marginInfoContainerWithProperties, "visible", "marginInfoVisible").ApplyValue(); 
 
 
-            // The symbol binding has no ApplyValue, so the quote block takes its symbol only when
-            // that binding updates it.
-            Bind(level1ViewController, "symbol");
+            // The symbol binding applies its current value at once, and the quote block then
+            // follows the symbol whenever that binding updates it.
+            Bind(level1ViewController, "symbol").ApplyValue();
             // setPriceCommand is bound so the quote block can push a price into the order.
             Bind(level1ViewController, "setPriceCommand").ApplyValue();
         }
