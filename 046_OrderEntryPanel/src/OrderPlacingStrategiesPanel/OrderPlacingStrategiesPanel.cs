@@ -198,10 +198,10 @@ namespace OrderPlacingStrategiesPanel
         {
             _ = Task.Factory.StartNew(() =>
             {
-                // This filter skips strategies in the Created state but not those in the Stopping
-                // state. Elsewhere, the enabling checks treat "finished" as neither Running nor
+                // This filter skips strategies in the Running and Stopping states. Elsewhere, the
+                // enabling checks treat "finished" as neither Running nor
                 // Stopping.
-                foreach (var strategy in Core.Instance.OrderPlacingStrategies.Created.Where(s => s.State != OrderPlacingStrategyState.Running && s.State != OrderPlacingStrategyState.Created).ToArray())
+                foreach (var strategy in Core.Instance.OrderPlacingStrategies.Created.Where(s => s.State != OrderPlacingStrategyState.Running && s.State != OrderPlacingStrategyState.Stopping).ToArray())
                     strategy.Remove();
             });
         }
