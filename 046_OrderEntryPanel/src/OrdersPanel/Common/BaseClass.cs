@@ -351,7 +351,11 @@ namespace OrdersPanel.Common
                 this.table.SuspendDrawing = false;
                 this.table.Resort();
             }
-            catch { }
+            catch (Exception ex)
+            {
+                this.table.SuspendDrawing = false;
+                Core.Instance.Loggers.Log(ex);
+            }
         }
 
         #endregion
