@@ -222,11 +222,11 @@ namespace OrdersPanel.Orders.ObroVan
                     break;
                 }
 
-                // This case reads the LimitOrderType key although the column defined at this
-                // position is headed Order status.
+                // This case reads the Order status key, matching the column defined at this
+                // position.
                 case 37:
                 {
-                    if (order.AdditionalInfo != null && order.AdditionalInfo.TryGetItem(LimitOrderType, out var additionalInfoItem))
+                    if (order.AdditionalInfo != null && order.AdditionalInfo.TryGetItem(OrderStatus, out var additionalInfoItem))
                     {
                         val = additionalInfoItem.Value;
 
