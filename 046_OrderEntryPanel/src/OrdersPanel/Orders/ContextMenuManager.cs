@@ -193,14 +193,14 @@ namespace OrdersPanel.Orders
 
         private void ChangeToMarket(NativeMenuItem item)
         {
+            // The selection is captured now, so the orders converted are the ones the prompt names.
+            var orders = this.table.GetSelectedItems<IOrder>();
             Application.Instance.Notifications.ShowConfirmation(
                 OrdersConfirmations.GetChangeToMarkertConfirmation(this.table),
                 delegate (MessageBoxResult result)
                 {
-                    // The selection is read again when Yes is pressed, so the orders converted are
-                    // those selected at that moment.
                     if (result == MessageBoxResult.Yes)
-                        OrdersOperations.ChangeOrdersToMarket(this.table.GetSelectedItems<IOrder>());
+                        OrdersOperations.ChangeOrdersToMarket(orders);
                 },
                 MODIFY_CONFIRM);
         }

@@ -363,10 +363,10 @@ namespace OrdersPanel.Positions
 
             MessageBoxCallback messageBoxCallback = result =>
             {
-                // The selection is read again when the user answers, so rows selected at that
-                // moment are reversed.
+                // The selection is captured now, so the positions reversed are the ones selected
+                // when the menu was used.
                 if (result == MessageBoxResult.Yes)
-                    PositionOperations.ReversePositions(table.GetSelectedPositions());
+                    PositionOperations.ReversePositions(selectedPositions);
             };
             Application.Instance.Notifications.ShowConfirmation(confirmation, messageBoxCallback, REVERSE_CONFIRM);
         }
@@ -391,10 +391,9 @@ namespace OrdersPanel.Positions
             var account = positions.First().Account;
             MessageBoxCallback messageBoxCallback = result =>
             {
-                // The account is looked up again from the selection at answer time rather than
-                // from the value shown in the prompt.
+                // The account shown in the prompt is the one whose positions are reversed.
                 if (result == MessageBoxResult.Yes)
-                    PositionOperations.ReversePositionsByAccount(table.GetSelectedPositions().First().Account);
+                    PositionOperations.ReversePositionsByAccount(account);
             };
             Application.Instance.Notifications.ShowConfirmation(TradingPlatform.BusinessLayer.loc._($"Are you sure want to reverse positions by {account}?"), messageBoxCallback, REVERSE_CONFIRM);
         }
