@@ -25,7 +25,7 @@ public class OrdersTestVendor : Vendor
         => new List<MessageAccount> { new() { AccountId = ACCOUNT_ID, AccountName = ACCOUNT_ID, Balance = 10000 } };
 
     public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
-        => new List<OrderType> { new MarketOrderType(TimeInForce.Day), new LimitOrderType(TimeInForce.GTC), new StopOrderType(TimeInForce.GTC) };
+        => new List<OrderType> { new MarketOrderType(TimeInForce.Day), new LimitOrderType(TimeInForce.GTC), new StopOrderType(TimeInForce.GTC), new TrailingStopOrderType(TimeInForce.GTC) };
 
     public Symbol AddSymbol(string prefix, double bid, double ask)
     {
@@ -196,6 +196,19 @@ public class OrdersPanelsTests
         Assert.Equal(stop.TriggerPrice, position.StopLoss.TriggerPrice);
         Assert.Equal(AdvancedTradingOperationResultStatus.Success, Core.Instance.AdvancedTradingOperations.BreakEven(position, 0, "test").Status);
         Assert.Equal(100.00, Assert.Single(Vendor.Modified, m => m.OrderId == position.StopLoss.Id).TriggerPrice);
+    }
+
+    [Fact]
+    public void A_new_trailing_stop_set_as_an_offset_trails_by_that_offset()
+    {
+        var symbol = Vendor.AddSymbol("TRL", 50.00, 50.02);
+        var position = Core.Instance.GetPositionById(Vendor.OpenPosition(symbol, Side.Buy, 1, 50.00));
+
+        OrdersPanel.Positions.PositionOperations.ModifyStopLoss(position, SlTpHolder.CreateSL(20, PriceMeasurement.Offset, isTrailing: true));
+
+        Assert.True(SpinWait.SpinUntil(() => { lock (Vendor.Placed) return Vendor.Placed.Any(p => p.Symbol == symbol); }, 60000));
+        var stop = Vendor.Placed.Single(p => p.Symbol == symbol);
+        Assert.Equal((OrderType.TrailingStop, Side.Sell, 20.0), (stop.OrderTypeId, stop.Side, stop.TrailOffset));
     }
 
     [Fact]

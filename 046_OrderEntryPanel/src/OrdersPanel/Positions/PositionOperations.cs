@@ -288,7 +288,7 @@ internal static class PositionOperations
         SendingSource = POSITIONS_PANEL_SENDING_SOURCE
       };
       if (behavior == OrderTypeBehavior.TrailingStop)
-        orderRequestParameters.TrailOffset = num;
+        orderRequestParameters.TrailOffset = holder.Price;
       else if (behavior == OrderTypeBehavior.Stop)
         orderRequestParameters.TriggerPrice = num;
       else
