@@ -18,7 +18,7 @@ namespace OrdersPanel.Positions
         /// These indexes point into columnsDefinition and the cases in GetCellValue. Keep all three
         /// in step when adding, removing or moving a column.
         /// </summary>
-        public const int TIME_COLUMN_INDEX = 31;
+        public const int TIME_COLUMN_INDEX = 29;
         public const int CLOSE_COLUMN_INDEX = 33;
         public const int FLATTEN_COLUMN_INDEX = 34;
         public const int CANCEL_BUY_COLUMN_INDEX = 35;
