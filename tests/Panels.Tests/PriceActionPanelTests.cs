@@ -88,4 +88,14 @@ public class PriceActionPanelTests
         // replayed breakout ever reached its target and every probability was 0
         Assert.InRange((int)row.GetCellValue(9).value, 1, 100);
     }
+
+    [Fact]
+    public void Open_on_chart_from_the_tables_menu_with_no_row_selected_does_nothing()
+    {
+        var panel = TablePanelHost.Open<PriceActionPlugin.PriceActionPlugin>("PriceActionPlugin");
+        var table = CustomSessionsManagerTests.Get<TradingPlatform.PresentationLayer.Renderers.Renderer>(panel, "table");
+        var item = table.ContextMenuItems.Single(i => i.Text == "Open on chart");
+        // mended: only the double-click checked for a selection; the menu item's First() threw on an empty one
+        Assert.Null(Record.Exception(() => item.Action(item)));
+    }
 }

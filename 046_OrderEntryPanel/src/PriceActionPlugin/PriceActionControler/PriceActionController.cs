@@ -199,6 +199,7 @@ namespace PriceActionPlugin.PriceActionControler
 
 		private void ShowContextMenu(string elementId, object args)
 		{
+			var hovered = hoveredInstrumentControler;
 			var contextMenu = new NativeContextMenu()
 			{
 				MenuType = ContextMenuType.Native,
@@ -207,12 +208,12 @@ namespace PriceActionPlugin.PriceActionControler
 					new NativeMenuItem()
 					{
 						Text = "Remove symbol",
-						Enabled = hoveredInstrumentControler != null,
+						Enabled = hovered != null,
 						Action = (NativeMenuItem arg) =>
 						{
 							// The item is enabled only when a symbol is hovered. The hover comes
 							// from the mouse enter and leave handlers, and leaving clears it.
-							hoveredInstrumentControler.Remove();
+							hovered.Remove();
 							UpdateControllersState();
 						}
 					},
@@ -428,7 +429,8 @@ namespace PriceActionPlugin.PriceActionControler
 
 		private void OnOpenChartMenuItemClick(NativeMenuItem item)
 		{
-			OpenChart();
+			if (table.SelectedItems.Any())
+				OpenChart();
 		}
 
 		private void OpenChart()
