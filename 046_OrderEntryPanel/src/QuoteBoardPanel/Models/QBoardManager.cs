@@ -210,9 +210,9 @@ namespace QuoteBoardPanel.Models
                 return;
             }
 
-            // Index 0 from Begin is taken as the current bar and index 1 as the previous one.
-            var current = panel.HistoricalData[0, SeekOriginHistory.Begin] as HistoryItemBar;
-            var previous = panel.HistoricalData[1, SeekOriginHistory.Begin] as HistoryItemBar;
+            // Index 0 from End is taken as the current bar and index 1 as the previous one.
+            var current = panel.HistoricalData[0, SeekOriginHistory.End] as HistoryItemBar;
+            var previous = panel.HistoricalData[1, SeekOriginHistory.End] as HistoryItemBar;
 
             var symbol = panel.HistoricalData.Symbol;
 
