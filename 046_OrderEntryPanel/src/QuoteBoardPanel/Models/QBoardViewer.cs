@@ -99,8 +99,7 @@ namespace QuoteBoardPanel.Models
             var dataSent = historicalData.TakeLast(qbv.Bars.Length).Select(h => h as HistoryItemBar).ToArray();
             var maxHigh = dataSent.Max(b => b.High);
             var minLow = dataSent.Min(b => b.Low);
-            // When every bar has the same high and low this is 0, and the percentages below become
-            // NaN or infinity.
+            // When every bar has the same high and low this is 0, and the percentages below are 0.
             var fieldHeight = Math.Abs(maxHigh - minLow);
 
             for (var i = 0; i < qbv.Bars.Length; i++)
@@ -115,8 +114,8 @@ namespace QuoteBoardPanel.Models
 
                 // Percentages from the top of the price field. Example: max 110, min 100, bar high
                 // 108 and low 102 gives top 20 and height 60.
-                var topPercent = Math.Abs(maxHigh - item.High) * 100 / fieldHeight;
-                var heightPercent = Math.Abs(item.High - item.Low) * 100 / fieldHeight;
+                var topPercent = fieldHeight != 0 ? Math.Abs(maxHigh - item.High) * 100 / fieldHeight : 0;
+                var heightPercent = fieldHeight != 0 ? Math.Abs(item.High - item.Low) * 100 / fieldHeight : 0;
 
                 CalcParams(item.Open, item.High, item.Low, item.Close, out double bodyTopDeviation, out double bodyHeight);
                 
@@ -137,7 +136,7 @@ namespace QuoteBoardPanel.Models
                         { "topPercent", topPercent },
                         { "heightPercent", heightPercent },
                         { "lineTopPercent", bodyTopDeviation },
-                        { "lineHeightPercent", item.Open != item.Close ? bodyHeight : Math.Round(160d / heightPercent, 1) }
+                        { "lineHeightPercent", item.Open != item.Close || heightPercent == 0 ? bodyHeight : Math.Round(160d / heightPercent, 1) }
                     };
                 }
             }
@@ -155,10 +154,10 @@ namespace QuoteBoardPanel.Models
             // boards.
             qbv.Head.Font.Family = HeaderFont.FontFamily.Name;
             qbv.Head.Font.Weight = HeaderFont.Style == FontStyle.Regular ? "normal" : HeaderFont.Style.ToString();
-            qbv.Head.Font.Size = HeaderFont.Size.ToString() + "px";
+            qbv.Head.Font.Size = HeaderFont.Size.ToString(CultureInfo.InvariantCulture) + "px";
             qbv.Font.Family = Font.FontFamily.Name;
             qbv.Font.Weight = Font.Style == FontStyle.Regular ? "normal" : Font.Style.ToString();
-            qbv.Font.Size = Font.Size.ToString() + "px";
+            qbv.Font.Size = Font.Size.ToString(CultureInfo.InvariantCulture) + "px";
         }
 
         /// <summary>
@@ -187,7 +186,7 @@ namespace QuoteBoardPanel.Models
                 ID = id,
                 Head = new HeadInfo(state.Symbol.Name, th.GetConnectionName(state.Symbol), 
                                         state.Range.ShortName, ColorToRGBAForCSS(state.TextColor), _(state.Range.ShortName),
-                                        new FontView { Family = HeaderFont.FontFamily.Name, Weight = HeaderFont.Style == FontStyle.Regular ? "normal" : HeaderFont.Style.ToString(), Size = HeaderFont.Size.ToString() + "px" }),
+                                        new FontView { Family = HeaderFont.FontFamily.Name, Weight = HeaderFont.Style == FontStyle.Regular ? "normal" : HeaderFont.Style.ToString(), Size = HeaderFont.Size.ToString(CultureInfo.InvariantCulture) + "px" }),
                 Values = (from item in values
                           select new SymbolPriceView
                           {
@@ -199,7 +198,7 @@ namespace QuoteBoardPanel.Models
                               Value = item.FormatedValue,
                               IsChecked = item.Info.IsChecked
                           }).ToList(),
-                Font = new FontView { Family = Font.FontFamily.Name, Weight = Font.Style == FontStyle.Regular ? "normal" : Font.Style.ToString(), Size = Font.Size.ToString() + "px" }
+                Font = new FontView { Family = Font.FontFamily.Name, Weight = Font.Style == FontStyle.Regular ? "normal" : Font.Style.ToString(), Size = Font.Size.ToString(CultureInfo.InvariantCulture) + "px" }
 
             };
         }
