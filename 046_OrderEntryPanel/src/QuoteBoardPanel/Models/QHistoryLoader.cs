@@ -13,6 +13,7 @@ namespace QuoteBoardPanel.Models
     internal sealed class QHistoryLoader
     {
         private readonly Dictionary<LoaderTicket, System.Threading.Tasks.Task> tickets;
+        private readonly object ticketsLock = new object();
 
         public event Action<Guid> OnLoadStarted;
 
@@ -93,31 +94,33 @@ namespace QuoteBoardPanel.Models
 
                 // Runs on the worker thread while Load, Cancel and CancelAll touch the same
                 // dictionary from other threads.
-                tickets.Remove(loaderTicket);
+                lock (ticketsLock) tickets.Remove(loaderTicket);
             },
                 token);
 
             // Added after StartNew, so a very fast task may try to remove the ticket before it is
             // added.
-            tickets.Add(loaderTicket, task);
+            lock (ticketsLock) tickets.Add(loaderTicket, task);
         }
 
         internal LoaderTicket GetActiveTicket(Guid id)
         {
-            return tickets.Keys.Where(x => x.Id == id).FirstOrDefault();
+            lock (ticketsLock) return tickets.Keys.Where(x => x.Id == id).FirstOrDefault();
         }
 
         internal void Cancel(LoaderTicket ticket)
         {
             ticket.CancellationToken.Cancel();
-            tickets.Remove(ticket);
+            lock (ticketsLock) tickets.Remove(ticket);
         }
 
         internal void CancelAll()
         {
             // Copies the keys first because Cancel removes entries from the dictionary being
             // enumerated.
-            foreach (var key in tickets.Keys.ToArray())
+            LoaderTicket[] keys;
+            lock (ticketsLock) keys = tickets.Keys.ToArray();
+            foreach (var key in keys)
             {
                 Cancel(key);
             }
