@@ -391,6 +391,7 @@ namespace QuoteBoardPanel
 
                 if (dictionary.TryGetValue("requestList", out var requestsSetting) && requestsSetting.Value is List<SettingItem> requests)
                 {
+                    this.sessionRequests.Clear();
                     foreach (var requestSetting in requests)
                     {
                         // Each restored tile gets a fresh ID, so IDs are not stable across
