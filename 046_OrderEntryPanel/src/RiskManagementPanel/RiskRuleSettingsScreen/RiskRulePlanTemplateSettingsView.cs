@@ -295,7 +295,7 @@ namespace RiskManagementPanel.RiskRuleSettingsScreen
                 if (stopBlockingTime <= Core.Instance.TimeUtils.DateTimeUtcNow)
                 {
                     this.StopBlockTimer();
-                    browser.UpdateHtml(LOCK_BLOCK_ID, HtmlAction.hide, "none");
+                    browser?.UpdateHtml(LOCK_BLOCK_ID, HtmlAction.hide, "none");
                 }
             });
             // The due time and period are both 1000 ms. The timer is created without a schedule
@@ -317,7 +317,7 @@ namespace RiskManagementPanel.RiskRuleSettingsScreen
             // shows "01:00:00", because the day part is not printed. After the deadline the span
             // is negative, yet the custom format still prints it without a sign.
             var remaining = targetTime - Core.Instance.TimeUtils.DateTimeUtcNow;
-            browser.UpdateHtml(LOCK_BLOCK_TIMER_ID, HtmlAction.innerHTML, "Unlocks in " + remaining.ToString(@"hh\:mm\:ss"));
+            browser?.UpdateHtml(LOCK_BLOCK_TIMER_ID, HtmlAction.innerHTML, "Unlocks in " + remaining.ToString(@"hh\:mm\:ss"));
         }
 
         private void NameTextBox_OnValueChanged(ViewController viewController)
