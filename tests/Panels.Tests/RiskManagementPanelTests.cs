@@ -199,6 +199,22 @@ public class RiskManagementPanelTests
     }
 
     [Fact]
+    public void The_settings_screen_refuses_renaming_a_plan_to_another_plans_name()
+    {
+        var (taken, own) = (RiskRulesPlan.CreateDefault(), RiskRulesPlan.CreateDefault());
+        taken.Name = "Taken " + Guid.NewGuid().ToString("N")[..6];
+        own.Name = "Own " + Guid.NewGuid().ToString("N")[..6];
+        Assert.True(Risk.TryAddRiskRulesPlan(taken) && Risk.TryAddRiskRulesPlan(own));
+        var screen = PanelTests.Open<RiskRuleContaineTemplateSettingsScreen>("RiskRuleContaineTemplateSettingsScreen",
+            new PluginParameters().Add("TITLE", "Risk template edit").Add("PARAMETER", (RiskRulesPlan)own.Clone()).Add("PARAMETER2", false));
+        Headless.Raise(screen.Window.Browser, "riskPlanTemplateName-value", "{BrowserEvents.Change}", taken.Name);
+        Headless.Raise(screen.Window.Browser, "savetext");
+        // mended: an edited plan skipped the uniqueness check, so the clash went unreported
+        lock (Headless.Messages)
+            Assert.Contains("Plan name not unique", Headless.Messages);
+    }
+
+    [Fact]
     public void The_symbols_working_quantity_limit_counts_the_accounts_working_orders()
     {
         const string account = "RISK-WORKING";

@@ -20,6 +20,7 @@ namespace RiskManagementPanel.RiskRuleSettingsScreen
         private RiskRulePlanTemplateSettingsModel model;
         private bool isEditing;
         private string planName;
+        private string originalPlanName;
         private IList<RiskRule> riskRules;
         private RiskRulesPlanBlockSettigsPeriod blockSettingsPeriod;
         private bool isActiveBlockSettingsPeriod;
@@ -158,6 +159,7 @@ namespace RiskManagementPanel.RiskRuleSettingsScreen
 
             Plan = model.Plan;
             PlanName = plan.Name;
+            originalPlanName = plan.Name;
             RiskRules = plan.Rules;
             BlockSettingsPeriod = plan.BlockSettigsPeriod;
             IsActiveBlockSettingsPeriod = plan.BlockSettigs;
@@ -226,16 +228,20 @@ namespace RiskManagementPanel.RiskRuleSettingsScreen
                 return;
             }
 
-            // When editing, the plan's own name is already in the set, so the uniqueness check is
-            // skipped. Otherwise a plan could not be saved under its existing name.
-            if (!IsEditing && model.ReservedPlansNames.Contains(Plan.Name))
+            // When editing, the plan's own original name is already in the set, so it does not
+            // count as a clash. Otherwise a plan could not be saved under its existing name.
+            bool keepsOwnName = IsEditing && Plan.Name == originalPlanName;
+            if (!keepsOwnName && model.ReservedPlansNames.Contains(Plan.Name))
             {
                 Application.Instance.ShowMessageBox(new MessageBoxParameters {Message = loc._("Plan name not unique"), Buttons = MessageBoxButton.OK});
 
                 return;
             }
 
+            if (IsEditing && !keepsOwnName)
+                model.ReservedPlansNames.Remove(originalPlanName);
             model.ReservedPlansNames.Add(plan.Name);
+            originalPlanName = plan.Name;
 
             OnSave?.Invoke();
         }
