@@ -227,4 +227,16 @@ public class ScreenerPanelTests
 
         Assert.Equal(new[] { "SCR_L2" }, response.Symbols.Select(s => s.Id));
     }
+
+    /// <summary>Mended: renaming a saved condition set to another set's name removed it before the add failed.</summary>
+    [Fact]
+    public void Renaming_a_condition_set_to_a_taken_name_keeps_both_sets()
+    {
+        var cache = new ScreenerContainersCache();
+        cache.AddContainer("A", new ExpressionContainer());
+        cache.AddContainer("B", new ExpressionContainer());
+
+        Assert.False(cache.RenameContainer("A", "B"));
+        Assert.Equal(new[] { "A", "B" }, cache.Cache.Select(c => c.Name).Order());
+    }
 }

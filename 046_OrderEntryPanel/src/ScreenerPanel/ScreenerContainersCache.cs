@@ -70,12 +70,11 @@ namespace ScreenerPanel
         }
 
         /// <summary>
-        /// If newName is already taken, the old entry has already been removed, so the container is
-        /// dropped and false is returned.
+        /// If newName is already taken by another set, nothing changes and false is returned.
         /// </summary>
         public bool RenameContainer(string oldName, string newName)
         {
-            if (!this.cache.ContainsKey(oldName))
+            if (!this.cache.ContainsKey(oldName) || (oldName != newName && this.cache.ContainsKey(newName)))
                 return false;
 
             var currentContainer = this.cache[oldName];
