@@ -80,8 +80,11 @@ namespace ScreenerPanel
                 {
                     // Operand lists are cached per connection for the life of the manager, and
                     // only successful replies are stored.
-                    if (this.OperandsCache.ContainsKey(connectionId))
-                        return this.OperandsCache[connectionId];
+                    lock (this.key)
+                    {
+                        if (this.OperandsCache.TryGetValue(connectionId, out var cached))
+                            return cached;
+                    }
 
                     var request = new GetScreenerOperandsRequest { CancellationToken = token };
 
@@ -151,12 +154,18 @@ namespace ScreenerPanel
                     var responseWaiter = new ResponseWaiter<RunScanResponce>(request.RequestId);
                     // Scan waiters are keyed by request id, unlike operand waiters, so several
                     // scans on one connection can run at once.
-                    this.getScanWaitersCache[responseWaiter.RequestId] = responseWaiter;
+                    lock (this.key)
+                    {
+                        this.getScanWaitersCache[responseWaiter.RequestId] = responseWaiter;
+                    }
                     Core.Instance.SendCustomRequest(connectionId, request);
                     responseWaiter.WaitForResponse(TimeSpan.FromMinutes(5), token);
 
                     // After a timeout, a late filtration message finds no waiter and is dropped.
-                    this.getScanWaitersCache.Remove(request.RequestId);
+                    lock (this.key)
+                    {
+                        this.getScanWaitersCache.Remove(request.RequestId);
+                    }
 
                     if (responseWaiter.isFinish)
                         return responseWaiter.Response;
@@ -180,8 +189,12 @@ namespace ScreenerPanel
             {
 
                 //user do not wait response with such connectionId
-                if (!this.getOperandWaitersCache.TryGetValue(message.ConnectionId, out var responseWaiter))
-                    return;
+                ResponseWaiter<IList<IExpressionOperand>> responseWaiter;
+                lock (this.key)
+                {
+                    if (!this.getOperandWaitersCache.TryGetValue(message.ConnectionId, out responseWaiter))
+                        return;
+                }
 
                 try
                 {
@@ -198,8 +211,12 @@ namespace ScreenerPanel
             else if (message is ScreenerFiltrationMessage filtrationMessage)
             {
                 //user do not wait response with such request id
-                if (!this.getScanWaitersCache.TryGetValue(filtrationMessage.RequestID, out var responceWaiter))
-                    return;
+                ResponseWaiter<RunScanResponce> responceWaiter;
+                lock (this.key)
+                {
+                    if (!this.getScanWaitersCache.TryGetValue(filtrationMessage.RequestID, out responceWaiter))
+                        return;
+                }
 
                 // Resolving each symbol can be slow, so the conversion runs off the message
                 // thread. The waiter is marked finished only after all the symbols are gathered.
