@@ -337,15 +337,16 @@ namespace ScreenerPanel
 
             // Clearing the selection first means the assignment below registers as a change and
             // reloads operands, even for the same connection.
+            var previousConnectionId = SelectedConnectionId;
             selectConnectionController.SelectedItem = null;
             selectConnectionController.Items = Core.Instance.Connections.Connected
                 .Where(connection => Core.Instance.RulesManager.IsAllowed("Allow screener", connection.Id).Status == TradingOperationStatus.OK)
                 .Select(c => new ComboItem(c.Name, c.Id)).ToList();
             if (selectConnectionController.Items.Count > 0)
             {
-                if (!string.IsNullOrEmpty(SelectedConnectionId))
+                if (!string.IsNullOrEmpty(previousConnectionId))
                 {
-                    var selectedItem = selectConnectionController.Items.FirstOrDefault(i => i.Value.Equals(SelectedConnectionId));
+                    var selectedItem = selectConnectionController.Items.FirstOrDefault(i => i.Value.Equals(previousConnectionId));
                     if (selectedItem != null)
                     {
                         selectConnectionController.SelectedItem = selectedItem;
@@ -1110,14 +1111,13 @@ namespace ScreenerPanel
                                 {
                                     if (TryGetIndicatorInfo(exp.LeftOperand, out var leftIndInfo, out var leftIndSettings))
                                     {
-                                        // Dictionary.Add throws on a duplicate key, so this
-                                        // assumes GetItemByName-style lookups return a distinct
-                                        // IndicatorInfo for each use.
-                                        indicatorInfos.Add(leftIndInfo, leftIndSettings);
+                                        // An indicator used more than once is added only the
+                                        // first time it is found.
+                                        indicatorInfos.TryAdd(leftIndInfo, leftIndSettings);
                                     }
                                     if (TryGetIndicatorInfo(binExp.RightOperand, out var rightIndInfo, out var rightIndSettings))
                                     {
-                                        indicatorInfos.Add(rightIndInfo, rightIndSettings);
+                                        indicatorInfos.TryAdd(rightIndInfo, rightIndSettings);
                                     }
                                 }
                             }
