@@ -259,8 +259,16 @@ namespace ScriptsLookupPlugin
                     return;
                 }
 
-                // Runs on a thread-pool thread, not on the thread that raised the input event.
-                PopulateScripts(filterReq, token);
+                // The delay runs on a thread-pool thread; the tree is repopulated through the
+                // window's dispatcher (input events arrive on the browser's event thread, which
+                // has no synchronization context).
+                ((INativeDispatcher)Window)?.Invoke(() =>
+                {
+                    if (!token.IsCancellationRequested)
+                    {
+                        PopulateScripts(filterReq, token);
+                    }
+                });
 
             }, token);
         }
