@@ -156,7 +156,7 @@ namespace ScriptsLookupPlugin
             // With a null group the prefix is "." alone, so ".X" becomes "X".
             if (operandName.StartsWith(operand.Group + "."))
             {
-                operandName = operandName[(operand.Group.Length + 1)..];
+                operandName = operandName[((operand.Group?.Length ?? 0) + 1)..];
             }
 
             var operandNode = new TreeNode(operandName) { Tag = operand };
