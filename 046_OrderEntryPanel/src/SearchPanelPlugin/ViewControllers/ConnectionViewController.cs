@@ -30,6 +30,8 @@ namespace SearchPanelPlugin.ViewControllers
 		public string FilterName { get; set; }
 		private readonly IList<IPluginInfoBase> Plugins;
 		public List<InstrumentViewController> InstrumentControllers { get; set; }
+		private readonly object controllersLock = new object();
+		private Task populateTask = Task.FromResult(0);
 
 		public ConnectionViewController(IHtmlBindable bindedObject, SideBarPlugin.ViewControllers.ConnectionObject connection, string filterName, IList<IPluginInfoBase> plugins)
 			: base(bindedObject, "connection_collapser")
@@ -49,14 +51,20 @@ namespace SearchPanelPlugin.ViewControllers
 
 			// The search runs off the calling thread, so the panel shows "Searching..." while
 			// results load.
-			Task.Factory.StartNew(() =>
+			lock (controllersLock)
+				populateTask = populateTask.ContinueWith(_ =>
 			{
-				foreach (var instrument in InstrumentControllers)
+				List<InstrumentViewController> oldControllers;
+				lock (controllersLock)
+				{
+					oldControllers = InstrumentControllers.ToList();
+					InstrumentControllers.Clear();
+				}
+				foreach (var instrument in oldControllers)
 				{
 					instrument.ControllerClick -= Instrumenr_ControllerClick;
 					instrument.Dispose();
 				}
-				InstrumentControllers.Clear();
 
 				// Clear old search results
 				BindedObject.UpdateHtml(ElementId + ":" + TEMPLATEITEM_INSTRUMENTS, HtmlAction.SetValue, string.Empty);
@@ -79,7 +87,8 @@ namespace SearchPanelPlugin.ViewControllers
 					controller.Initialize();
 					controller.Populate();
 					controller.ControllerClick += Instrumenr_ControllerClick;
-					InstrumentControllers.Add(controller);
+					lock (controllersLock)
+						InstrumentControllers.Add(controller);
 				}
 
 				BindedObject.UpdateHtml(ElementId + ":" + TEMPLATEITEM_SEARCH_STATUS, HtmlAction.SetValue, string.Empty);
@@ -95,7 +104,10 @@ namespace SearchPanelPlugin.ViewControllers
 		/// </summary>
 		private void Instrumenr_ControllerClick(SideBarPlugin.ViewControllers.CollapserViewController obj)
 		{
-			foreach (var item in InstrumentControllers)
+			List<InstrumentViewController> items;
+			lock (controllersLock)
+				items = InstrumentControllers.ToList();
+			foreach (var item in items)
 			{
 				if(item != obj)
 					item.Collapsed = true;
@@ -105,7 +117,10 @@ namespace SearchPanelPlugin.ViewControllers
 
 		internal void CollapseAllInstrumentControllers()
 		{
-			foreach (var item in InstrumentControllers)
+			List<InstrumentViewController> items;
+			lock (controllersLock)
+				items = InstrumentControllers.ToList();
+			foreach (var item in items)
 			{
 				item.Collapsed = true;
 			}
