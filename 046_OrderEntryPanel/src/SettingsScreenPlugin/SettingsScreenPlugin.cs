@@ -163,6 +163,8 @@ namespace SettingsScreenPlugin
 
             if (this.customizable is PluginSettingsMerger settingsMerger)
             {
+                if (this.sourcePlugin != null)
+                    this.sourcePlugin.BeforeDispose -= this.SourcePluginOnClose;
                 this.sourcePlugin = settingsMerger.Plugin;
                 this.sourcePlugin.BeforeDispose += this.SourcePluginOnClose;
             }
@@ -266,10 +268,12 @@ namespace SettingsScreenPlugin
                                     {
                                         settingsContainer.ApplyChangesForManualItems(false);
                                     }
-                                    else
+                                    else if(result == MessageBoxResult.No)
                                     {
                                         settingsContainer.CancelChangesForManualItems();
                                     }
+                                    else
+                                        return;
 
                                     Populate(args);
                                 });
@@ -534,9 +538,9 @@ namespace SettingsScreenPlugin
                             new NativeMenuItem()
                             {
                                 // This cast yields null unless the customizable also implements
-                                // ISetAsDefault, and then choosing the item throws.
+                                // ISetAsDefault, and then choosing the item does nothing.
                                 Text = loc._("Set as default"),
-                                Action = (i) => (saveAsTemplate as ISetAsDefault).SetAsDefault()
+                                Action = (i) => (saveAsTemplate as ISetAsDefault)?.SetAsDefault()
                             },
 
                             new NativeMenuItem()
