@@ -116,4 +116,14 @@ public class HostPanelsTests
         Assert.Equal("orders", group.Name);
         Assert.Same(confirm, Assert.Single((IList<SettingItem>)group.Value));
     }
+
+    [Fact]
+    public void The_sidebar_enables_the_new_version_button_when_an_update_exists()
+    {
+        var panel = PanelTests.Open<SideBarPlugin.SideBarPlugin>("SideBarPlugin", new PluginParameters().Add("haveUpdate", true));
+        var updates = ((Headless)(object)panel.Window.Browser).Updates;
+        // mended: the new-version button was disabled exactly when an update existed, and About was enabled
+        Assert.Contains(("newVersionButton", HtmlAction.SetDisabledAttribute, "false"), updates);
+        Assert.Contains(("version", HtmlAction.SetDisabledAttribute, "true"), updates);
+    }
 }

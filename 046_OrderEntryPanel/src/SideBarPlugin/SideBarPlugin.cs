@@ -267,10 +267,10 @@ namespace SideBarPlugin
 			var haveUpdate = parameterValueIn.GetParam("haveUpdate");
 			if (haveUpdate is bool hasUpdate)
 			{
-				// The two buttons are mutually exclusive: when an update exists, About is enabled
-				// and New version is disabled, and the reverse when there is none.
-				Window.Browser.UpdateHtml(ID_VERSION, HtmlAction.SetDisabledAttribute, hasUpdate ? "false" : "true");
-				Window.Browser.UpdateHtml(ID_NEW_VERSION, HtmlAction.SetDisabledAttribute, hasUpdate ? "true" : "false");
+				// The two buttons are mutually exclusive: when an update exists, New version is enabled
+				// and About is disabled, and the reverse when there is none.
+				Window.Browser.UpdateHtml(ID_VERSION, HtmlAction.SetDisabledAttribute, hasUpdate ? "true" : "false");
+				Window.Browser.UpdateHtml(ID_NEW_VERSION, HtmlAction.SetDisabledAttribute, hasUpdate ? "false" : "true");
 			}
 		}
 
