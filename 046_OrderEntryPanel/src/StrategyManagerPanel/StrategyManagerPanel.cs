@@ -820,6 +820,11 @@ namespace StrategyManagerPanel
 
         private void ContextMenuItem_OpenBacktestOptimizePanel(NativeMenuItem n)
         {
+            if (this.strategyService.SelectedStrategy is null)
+            {
+                return;
+            }
+
             Application.Instance.SendCommand(new ApplicationCommandOpenPlugin()
             {
                 Name = "BacktestOptimizePanel",
