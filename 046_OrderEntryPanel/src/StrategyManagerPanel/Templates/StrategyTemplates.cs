@@ -35,6 +35,7 @@ namespace StrategyManagerPanel.Templates
     private const string NOTIFICATION_HEADER = "Strategy template";
 
     private bool isLoading = false;
+    private readonly object syncRoot = new();
     private static StrategyTemplateManager? instance;
     private readonly Dictionary<ScriptKey, IList<SettingItem>> defaultsCache;
     private readonly Dictionary<ScriptKey, SortedDictionary<string, StrategyTemplateItem>> templatesCache;
@@ -57,11 +58,16 @@ namespace StrategyManagerPanel.Templates
 
     internal void LoadTemplatesCache(bool forceReload = false)
     {
-      if (isLoading == true)
-        return;
+      lock (syncRoot)
+      {
+        if (isLoading == true)
+          return;
 
-      // The isLoading flag is set inside the task, so two calls made before the first task starts
-      // can both pass the check above and load at once. forceReload is not read.
+        isLoading = true;
+      }
+
+      // The isLoading flag is set under the lock before the task starts, so only one load runs
+      // at a time. forceReload is not read.
       _ = Task.Factory.StartNew(() =>
       {
         try
@@ -99,29 +105,36 @@ namespace StrategyManagerPanel.Templates
 
     internal bool HasTemplates(ScriptKey scriptKey)
     {
-      return templatesCache.ContainsKey(scriptKey) && templatesCache[scriptKey].Count > 0;
+      lock (syncRoot)
+        return templatesCache.ContainsKey(scriptKey) && templatesCache[scriptKey].Count > 0;
     }
 
     internal IList<StrategyTemplateItem> GetAvailableTemplates(ScriptKey scriptKey)
     {
-      if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? value))
-        return value.Values.ToList();
+      lock (syncRoot)
+      {
+        if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? value))
+          return value.Values.ToList();
+      }
 
       return new List<StrategyTemplateItem>();
     }
 
     internal bool CreateStrategyTemplate(ScriptKey scriptKey, string templateName, IList<SettingItem> settings)
     {
-      if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
+      lock (syncRoot)
       {
-        namesCollection = new SortedDictionary<string, StrategyTemplateItem>();
-        templatesCache[scriptKey] = namesCollection;
+        if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
+        {
+          namesCollection = new SortedDictionary<string, StrategyTemplateItem>();
+          templatesCache[scriptKey] = namesCollection;
+        }
+
+        if (namesCollection.ContainsKey(templateName))
+          return false;
+
+        namesCollection.Add(templateName, new StrategyTemplateItem(templateName, StrategyTemplateItem.GetCopy(settings)));
       }
-
-      if (namesCollection.ContainsKey(templateName))
-        return false;
-
-      namesCollection.Add(templateName, new StrategyTemplateItem(templateName, StrategyTemplateItem.GetCopy(settings)));
 
       // Storage is written from a copy taken before the task runs, while the caller's own list
       // goes to storage as it stands when the task executes. The cache entry is added first, so a
@@ -137,16 +150,21 @@ namespace StrategyManagerPanel.Templates
 
     internal bool ReplaceStrategyTemplate(ScriptKey scriptKey, string replaceName, IList<SettingItem> settings)
     {
-      if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
-        return false;
+      StrategyTemplateItem? oldTemplate;
+      StrategyTemplateItem newTemplate;
+      lock (syncRoot)
+      {
+        if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
+          return false;
 
-      if (namesCollection.TryGetValue(replaceName, out StrategyTemplateItem? oldTemplate) == false)
-        return false;
+        if (namesCollection.TryGetValue(replaceName, out oldTemplate) == false)
+          return false;
 
-      // The cache entry is swapped right away, so readers see the new settings before storage is
-      // updated in the background. The old item is kept only for its name, which equals
-      // replaceName.
-      StrategyTemplateItem newTemplate = namesCollection[replaceName] = new StrategyTemplateItem(replaceName, StrategyTemplateItem.GetCopy(settings));
+        // The cache entry is swapped right away, so readers see the new settings before storage is
+        // updated in the background. The old item is kept only for its name, which equals
+        // replaceName.
+        newTemplate = namesCollection[replaceName] = new StrategyTemplateItem(replaceName, StrategyTemplateItem.GetCopy(settings));
+      }
 
       // Remove must run before create, or storage would still hold the old template under the same
       // name. Neither result is checked, and no notification is shown.
@@ -161,19 +179,26 @@ namespace StrategyManagerPanel.Templates
 
     internal bool RenameStrategyTemplate(ScriptKey scriptKey, string oldName, string newName)
     {
-      if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
-        return false;
+      StrategyTemplateItem newTemplate;
+      lock (syncRoot)
+      {
+        if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
+          return false;
 
-      if (namesCollection.TryGetValue(oldName, out StrategyTemplateItem? template) == false)
-        return false;
+        if (namesCollection.TryGetValue(oldName, out StrategyTemplateItem? template) == false)
+          return false;
 
-      // A fresh item is built because Name has a private setter, and the settings are copied so
-      // the new entry shares no SettingItem objects with the old one. If newName already exists,
-      // Add below throws after oldName has already been removed.
-      StrategyTemplateItem newTemplate = new(newName, template.GetSettings());
+        if (oldName != newName && namesCollection.ContainsKey(newName))
+          return false;
 
-      _ = namesCollection.Remove(oldName);
-      namesCollection.Add(newName, newTemplate);
+        // A fresh item is built because Name has a private setter, and the settings are copied so
+        // the new entry shares no SettingItem objects with the old one. A newName already used by
+        // another template is refused above.
+        newTemplate = new(newName, template.GetSettings());
+
+        _ = namesCollection.Remove(oldName);
+        namesCollection.Add(newName, newTemplate);
+      }
 
       _ = Task.Factory.StartNew(() =>
       {
@@ -188,15 +213,18 @@ namespace StrategyManagerPanel.Templates
 
     internal bool RemoveStrategyTemplate(ScriptKey scriptKey, string name)
     {
-      if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
-        return false;
+      lock (syncRoot)
+      {
+        if (templatesCache.TryGetValue(scriptKey, out SortedDictionary<string, StrategyTemplateItem>? namesCollection) == false)
+          return false;
 
-      // Removing a name that does not exist still returns true and still asks storage to delete
-      // it. An empty per-script dictionary is dropped, so HasTemplates and GetAvailableTemplates
-      // treat that script as having no templates.
-      _ = namesCollection.Remove(name);
-      if (namesCollection.Count == 0)
-        _ = templatesCache.Remove(scriptKey);
+        // Removing a name that does not exist still returns true and still asks storage to delete
+        // it. An empty per-script dictionary is dropped, so HasTemplates and GetAvailableTemplates
+        // treat that script as having no templates.
+        _ = namesCollection.Remove(name);
+        if (namesCollection.Count == 0)
+          _ = templatesCache.Remove(scriptKey);
+      }
 
       _ = Task.Factory.StartNew(() =>
       {
@@ -212,6 +240,7 @@ namespace StrategyManagerPanel.Templates
       // Templates are grouped by the ScriptKey stored inside each template, not by strategy name.
       // TryAdd keeps the first dictionary registered for a key, so a later strategy whose
       // templates share that key does not replace it.
+      Dictionary<ScriptKey, SortedDictionary<string, StrategyTemplateItem>> loaded = new();
       foreach (string strategyName in Core.Instance.Strategies.All.Select(i => i.Name).ToArray())
       {
         IList<SettingItemGroup> templates = Application.Instance.Settings.GetTemplates(TemplateType.Strategy, strategyName);
@@ -237,13 +266,19 @@ namespace StrategyManagerPanel.Templates
             namesSet.TryAdd(templateItem.Name, new StrategyTemplateItem(templateItem.Name, templateItems));
 
             if (namesSet.Count > 0)
-              templatesCache.TryAdd(scriptKey, namesSet);
+              loaded.TryAdd(scriptKey, namesSet);
           }
           catch (Exception ex)
           {
             Core.Instance.Loggers.Log(ex);
           }
         }
+      }
+
+      lock (syncRoot)
+      {
+        foreach (KeyValuePair<ScriptKey, SortedDictionary<string, StrategyTemplateItem>> entry in loaded)
+          templatesCache.TryAdd(entry.Key, entry.Value);
       }
     }
 
@@ -345,7 +380,8 @@ namespace StrategyManagerPanel.Templates
               }
 
               if(namesSet.Count > 0)
-                templatesCache[scriptKey] = namesSet;
+                lock (syncRoot)
+                  templatesCache[scriptKey] = namesSet;
             }
             catch (Exception ex)
             {
@@ -392,15 +428,18 @@ namespace StrategyManagerPanel.Templates
         }
       }
 
-      foreach (KeyValuePair<ScriptKey, SortedDictionary<string, StrategyTemplateItem>> entry in templatesCache)
+      lock (syncRoot)
       {
-        // A key that already has any template in storage is skipped entirely. Templates that exist
-        // only in the cache are therefore not merged into keys storage already knows.
-        if (scriptsCache.ContainsKey(entry.Key))
-          continue;
+        foreach (KeyValuePair<ScriptKey, SortedDictionary<string, StrategyTemplateItem>> entry in templatesCache)
+        {
+          // A key that already has any template in storage is skipped entirely. Templates that exist
+          // only in the cache are therefore not merged into keys storage already knows.
+          if (scriptsCache.ContainsKey(entry.Key))
+            continue;
 
-        foreach (KeyValuePair<string, StrategyTemplateItem> templateEntry in entry.Value)
-          _ = Application.Instance.Settings.CreateTemplate(TemplateType.Strategy, entry.Key.ScriptName, templateEntry.Value.Name, templateEntry.Value.GetSettings());
+          foreach (KeyValuePair<string, StrategyTemplateItem> templateEntry in entry.Value)
+            _ = Application.Instance.Settings.CreateTemplate(TemplateType.Strategy, entry.Key.ScriptName, templateEntry.Value.Name, templateEntry.Value.GetSettings());
+        }
       }
     }
 
@@ -410,10 +449,13 @@ namespace StrategyManagerPanel.Templates
 
     void IDisposable.Dispose()
     {
-      foreach (KeyValuePair<ScriptKey, SortedDictionary<string, StrategyTemplateItem>> entry in templatesCache)
-        entry.Value.Clear();
+      lock (syncRoot)
+      {
+        foreach (KeyValuePair<ScriptKey, SortedDictionary<string, StrategyTemplateItem>> entry in templatesCache)
+          entry.Value.Clear();
 
-      templatesCache.Clear();
+        templatesCache.Clear();
+      }
 
       foreach (KeyValuePair<ScriptKey, IList<SettingItem>> entry in defaultsCache)
         entry.Value.Clear();
