@@ -105,8 +105,8 @@ namespace SymbolListCreatorPlugin
         }
 
         /// <summary>
-        /// The branch follows saveType, which only the check box handlers set, so the Enter key
-        /// path in OnKeyDown ignores it.
+        /// The branch follows saveType, which only the check box handlers set; the Enter key
+        /// path in OnKeyDown goes through here as well.
         /// </summary>
         private void SaveController_Click(object sender, EventArgs e)
         {
@@ -165,13 +165,13 @@ namespace SymbolListCreatorPlugin
         }
 
         /// <summary>
-        /// Enter always saves as a new list, whichever check box is set.
+        /// Enter saves the same way as the save button, following the check box that is set.
         /// </summary>
         public override void OnKeyDown(NativeKeyEventArgs ev)
         {
             if (ev.Key == NativeKey.Enter)
             {
-                OnSaveClick();
+                SaveController_Click(this, EventArgs.Empty);
                 ev.Handled = true;
             }
             base.OnKeyDown(ev);
