@@ -105,7 +105,8 @@ namespace SymbolListRenamePlugin
 			this.Window.Close();
 			// A null OTPValue tells the callback that the entry was cancelled, as opposed to
 			// confirmed.
-			this.otpHolder.OTPValue = null;
+			if (this.otpHolder is not null)
+				this.otpHolder.OTPValue = null;
 			this.otpHolder?.Callback.Invoke();
 		}
 
@@ -113,7 +114,8 @@ namespace SymbolListRenamePlugin
 		{
 			// The value is stored before the callback runs, so the callback reads the text that
 			// was just entered.
-			this.otpHolder.OTPValue = this.newNameController.Text;
+			if (this.otpHolder is not null)
+				this.otpHolder.OTPValue = this.newNameController.Text;
 			this.otpHolder?.Callback.Invoke();
 			this.Window.Close();
 		}
