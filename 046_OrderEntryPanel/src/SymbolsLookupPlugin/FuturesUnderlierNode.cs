@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
@@ -60,10 +61,17 @@ namespace SymbolsLookupPlugin
 			{
 				// Contracts are fetched off the UI thread, by underlier when one exists, otherwise
 				// by root, exchange and connection.
-				var futuresContracts = Underlier != null ? Core.Instance.GetFutureContracts(Underlier) : Core.Instance.GetFutureContracts(root, exchangeId, connectionId);
-				if (futuresContracts != null)
+				try
 				{
-					futureContracts.AddRange(futuresContracts);
+					var futuresContracts = Underlier != null ? Core.Instance.GetFutureContracts(Underlier) : Core.Instance.GetFutureContracts(root, exchangeId, connectionId);
+					if (futuresContracts != null)
+					{
+						futureContracts.AddRange(futuresContracts);
+					}
+				}
+				catch (Exception ex)
+				{
+					Core.Instance.Loggers.Log(ex);
 				}
 			});
 
