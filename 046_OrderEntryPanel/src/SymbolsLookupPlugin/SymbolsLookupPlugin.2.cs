@@ -743,6 +743,12 @@ namespace SymbolsLookupPlugin
 
 			parentNode.Nodes.Clear();
 			parentNode.Nodes.Add(CreateLoadingNode());
+			if (favoriteNode != null)
+				parentNode.Nodes.Add(favoriteNode);
+			if (recentNode != null)
+				parentNode.Nodes.Add(recentNode);
+			if (additionalNodes != null)
+				parentNode.Nodes.AddRange(additionalNodes);
 
 			this.LookUpTree.SuspendDrawing = false;
 			this.LookUpTree.RedrawBuffer();
@@ -784,6 +790,10 @@ namespace SymbolsLookupPlugin
 				this.LookUpTree.SuspendDrawing = true;
 
 				parentNode.Nodes.Clear();
+				if (favoriteNode != null)
+					parentNode.Nodes.Add(favoriteNode);
+				if (recentNode != null)
+					parentNode.Nodes.Add(recentNode);
 
 				// certain symbol type filtration
 				symbolsForConnectionTask = symbolsForConnectionTask.Where(s => this.symbolTypeSelectorViewController.SelectedSymbolTypes.Contains(s.SymbolType));
@@ -795,6 +805,8 @@ namespace SymbolsLookupPlugin
 				// and a type level only when it is not exactly one type, so a single choice
 				// flattens that level away.
 				this.PopulateSymbols(parentNode, symbolsForConnectionTask, this.exchangeSelectorViewController.SelectedExchanges.Count != 1, this.symbolTypeSelectorViewController.SelectedSymbolTypes.Count != 1, true);
+				if (additionalNodes != null)
+					parentNode.Nodes.AddRange(additionalNodes);
 
 				this.LookUpTree.SuspendDrawing = false;
 				this.LookUpTree.RedrawBuffer();
@@ -968,7 +980,7 @@ namespace SymbolsLookupPlugin
 								// it was found already existing.
 								underlierNodes.Add(optionUnderlierNode);
 
-								var found = symbolsWithUnderliers.FirstOrDefault(g => g.Key == symbol.Underlier);
+								var found = symbolsWithUnderliers.FirstOrDefault(g => symbol.Equals(g.Key));
 								if (found != null)
 								{
 									foreach (var childSymbol in found)
@@ -1122,12 +1134,12 @@ namespace SymbolsLookupPlugin
 
 				// The root node decides the menu: symbols under Favorites can be removed from it,
 				// all others can be added, and Recent entries also get remove and remove-all.
-				if (topParent.Tag.ToString() == FAVORITES)
+				if (topParent.Tag?.ToString() == FAVORITES)
 					nativeContextMenu.Items.Add(CreateNativeMenuItemToRemove(node, favoriteSymbols, "Remove from favorites", FAVORITES));
 				else
 					nativeContextMenu.Items.Add(CreateNativeMenuItemToAddToFavorites(node));
 
-				if (topParent.Tag.ToString() == RECENT)
+				if (topParent.Tag?.ToString() == RECENT)
 				{
 					nativeContextMenu.Items.Add(CreateNativeMenuItemToRemove(node, recentSymbols, "Remove from recent", RECENT));
 					nativeContextMenu.Items.Add(CreateNativeMenuItemToRemoveAll(node, recentSymbols, "Remove all from recent", RECENT));
