@@ -165,8 +165,8 @@ namespace SymbolsMappingPanel
 
                     if (isComplete)
                     {
-                        // Close is called from the worker thread, not inside the Invoke.
-                        this.Window.Close();
+                        // Close is marshalled to the window like the progress updates.
+                        this.Window?.Invoke(() => this.Window?.Close());
                     }
                 });
             }, token);
