@@ -72,8 +72,8 @@ public sealed class SymbolMappingSettingsScreen : Plugin
 
         this.quotesAndHistorySymbolLookup = new SymbolLookupViewController(this.Window.Browser, "quotesAndHistory_lookup");
         this.quotesAndHistorySymbolLookup.Initialize();
-        // Only the simple-mode lookup is wired; changing it copies its symbol into every
-        // custom-mode lookup, so switching to Custom starts from that one source.
+        // Only the simple-mode lookup is wired; changing it outside custom mode copies its symbol
+        // into every custom-mode lookup, so switching to Custom starts from that one source.
         this.quotesAndHistorySymbolLookup.ValueChanged += QuotesAndHistorySymbolLookup_ValueChanged;
 
         this.quotesAndTradesSymbolLookup = new SymbolLookupViewController(this.Window.Browser, "quotesAndTrades_lookup");
@@ -131,24 +131,17 @@ public sealed class SymbolMappingSettingsScreen : Plugin
             return;
         }
 
-        // Without a symbol or an existing map, the lookups stay empty and no mapping type is set
-        // here.
+        // Without a symbol or an existing map, the lookups stay empty and simple mode is set.
         if (args?.GetParam("PARAMETER") is not SymbolMap symbolMap)
+        {
+            this.MappingType = MappingType.Simple;
             return;
-
-        this.tradableSymbolLookup.SetSymbolAsync(symbolMap.TradableSymbol);
-        // The quotes symbol also seeds the simple-mode lookup, whose change handler may then
-        // overwrite the custom lookups set just below.
-        this.quotesAndHistorySymbolLookup.SetSymbolAsync(symbolMap.QuotesSymbol);
-        this.quotesAndTradesSymbolLookup.SetSymbolAsync(symbolMap.QuotesSymbol);
-        this.tickHistorySymbolLookup.SetSymbolAsync(symbolMap.TickHistorySymbol);
-        this.minuteHistorySymbolLookup.SetSymbolAsync(symbolMap.MinuteHistorySymbol);
-        this.dayHistorySymbolLookup.SetSymbolAsync(symbolMap.DayHistorySymbol);
-        this.volumeAnalysisSymbolLookup.SetSymbolAsync(symbolMap.VolumeAnalysisSymbol);
+        }
 
         // A null quotes symbol makes each test pass, so a map with no quotes symbol opens in
         // simple mode. Otherwise simple mode is chosen only when every history and volume symbol
-        // equals the quotes symbol.
+        // equals the quotes symbol. The type is set before the lookups load, which they do on
+        // background tasks.
         if (symbolMap.QuotesSymbol?.Equals(symbolMap.TickHistorySymbol) != false &&
             symbolMap.QuotesSymbol?.Equals(symbolMap.MinuteHistorySymbol) != false &&
             symbolMap.QuotesSymbol?.Equals(symbolMap.DayHistorySymbol) != false &&
@@ -156,6 +149,16 @@ public sealed class SymbolMappingSettingsScreen : Plugin
             this.MappingType = MappingType.Simple;
         else
             this.MappingType = MappingType.Custom;
+
+        this.tradableSymbolLookup.SetSymbolAsync(symbolMap.TradableSymbol);
+        // The quotes symbol also seeds the simple-mode lookup, whose change handler leaves the
+        // custom lookups set just below alone in custom mode, selected above.
+        this.quotesAndHistorySymbolLookup.SetSymbolAsync(symbolMap.QuotesSymbol);
+        this.quotesAndTradesSymbolLookup.SetSymbolAsync(symbolMap.QuotesSymbol);
+        this.tickHistorySymbolLookup.SetSymbolAsync(symbolMap.TickHistorySymbol);
+        this.minuteHistorySymbolLookup.SetSymbolAsync(symbolMap.MinuteHistorySymbol);
+        this.dayHistorySymbolLookup.SetSymbolAsync(symbolMap.DayHistorySymbol);
+        this.volumeAnalysisSymbolLookup.SetSymbolAsync(symbolMap.VolumeAnalysisSymbol);
 
         // Set last, so an update keeps the edited map's Id and active flag.
         this.modifiedMap = symbolMap;
@@ -240,6 +243,9 @@ public sealed class SymbolMappingSettingsScreen : Plugin
     {
         // Ignores events from anything other than a symbol lookup.
         if (viewController is not SymbolLookupViewController lookupView)
+            return;
+
+        if (this.mappingTypeController.SelectedItem?.Value is MappingType.Custom)
             return;
 
         Symbol symbol = lookupView.SelectedSymbol;
