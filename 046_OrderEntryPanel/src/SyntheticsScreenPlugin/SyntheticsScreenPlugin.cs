@@ -414,12 +414,12 @@ namespace SyntheticsScreenPlugin
             // since the block carries its own create button.
             if (!this.synteticsListControllers.Any())
             {
-                this.Window.Browser.UpdateHtml(ID_NOW_FOUND_BLOCK, HtmlAction.RemoveClass, "true");
+                this.Window.Browser.UpdateHtml(ID_NOW_FOUND_BLOCK, HtmlAction.AddClass, "true");
                 this.createButton.Visible = false;
                 return;
             }
 
-            this.Window.Browser.UpdateHtml(ID_NOW_FOUND_BLOCK, HtmlAction.RemoveClass, "false");
+            this.Window.Browser.UpdateHtml(ID_NOW_FOUND_BLOCK, HtmlAction.RemoveClass, "true");
             this.createButton.Visible = true;
         }
 
