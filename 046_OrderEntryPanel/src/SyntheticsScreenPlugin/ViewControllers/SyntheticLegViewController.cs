@@ -372,7 +372,7 @@ namespace SyntheticsScreenPlugin.ViewControllers
 				else
 				{
 					base.Text = value;
-					BindedObject.UpdateHtml(ValueId, HtmlAction.Append, ValueClass);
+					BindedObject.UpdateHtml(ValueId, HtmlAction.AppendClass, ValueClass);
 				}
 			}
 		}
