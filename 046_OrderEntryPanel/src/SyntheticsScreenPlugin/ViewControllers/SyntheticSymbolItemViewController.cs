@@ -616,7 +616,7 @@ namespace SyntheticsScreenPlugin.ViewControllers
                 statusMessage = loc._(TRADE_RATIO_ZERO_MESSAGE);
                 acceptButton.Enabled = false;
             }
-            else if (legControllers.Any() && CheckIfDublicate(legControllers.Last().Value.SyntheticItem))
+            else if (legControllers.Any(l => CheckIfDublicate(l.Value.SyntheticItem)))
             {
                 statusMessage = loc._(SYMBOLS_MUST_BE_UNIQUE_MESSAGE);
                 acceptButton.Enabled = false;
@@ -864,12 +864,17 @@ namespace SyntheticsScreenPlugin.ViewControllers
         }
 
         /// <summary>
-        /// Items are compared by position, so reordering legs counts as a change. Group name is not
-        /// compared, so a group-only edit does not set HaveChanges here.
+        /// Items are compared by position, so reordering legs counts as a change. Group name is
+        /// compared when it has been set, so a group-only edit also sets HaveChanges.
         /// </summary>
         private bool NeedUpdate()
         {
             if (ChangedSynthetic.Items.Count != Synthetic.Items.Count)
+            {
+                return true;
+            }
+
+            if (ChangedSynthetic.GroupName != null && ChangedSynthetic.GroupName != (Synthetic.Group?.GroupName ?? string.Empty))
             {
                 return true;
             }
