@@ -422,8 +422,7 @@ internal class TPOPanelViewState : ICustomizable
             new SettingItemBoolean(nameof(ShowSideBar), ShowSideBar),
             new SettingItemBoolean(nameof(HasSavedState), HasSavedState)
         };
-        // HasSavedState is written by the getter but never read back here, so after a load the
-        // flags are restored while HasSavedState keeps its current value.
+        // HasSavedState is written by the getter and read back here along with the flags.
         set
         {
             Dictionary<string, SettingItem> settings = new SettingsHolder(value);
@@ -444,6 +443,10 @@ internal class TPOPanelViewState : ICustomizable
             if (settings.TryGetValue(nameof(ShowSideBar), out item) && item.Value is bool showSideBar)
             {
                 ShowSideBar = showSideBar;
+            }
+            if (settings.TryGetValue(nameof(HasSavedState), out item) && item.Value is bool hasSavedState)
+            {
+                HasSavedState = hasSavedState;
             }
         }
     }
