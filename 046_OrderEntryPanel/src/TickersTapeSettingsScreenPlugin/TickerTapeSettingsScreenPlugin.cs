@@ -190,7 +190,7 @@ namespace TickersTapeSettingsScreenPlugin
             {
                 // The callback runs before the list is cleared, because ClearListItems resets it
                 // to null.
-                this.callback?.Invoke(symbols, this.modsController.SelectedItem.Value.ToString());
+                this.callback?.Invoke(symbols, this.modsController.SelectedItem?.Value?.ToString());
             }
 
             // Clearing and closing go through Window.Invoke so the browser updates happen on the
