@@ -17,8 +17,8 @@ public class MiscTestVendor : Vendor
         SymbolAdditionalInfo = [new AdditionalInfoItemBasic { Id = "fairPrice", DataType = ComparingType.Double, Value = fairPrice }],
     });
 
-    public void SendLast(string id, double price, double size, AggressorFlag flag)
-        => this.PushMessage(new Last(id, price, size, DateTime.UtcNow) { AggressorFlag = flag });
+    public void SendLast(string id, double price, double size, AggressorFlag flag, DateTime? time = null)
+        => this.PushMessage(new Last(id, price, size, time ?? DateTime.UtcNow) { AggressorFlag = flag });
 
     /// <summary>A connection of this vendor (the core initialized once for the run).</summary>
     public static Connection Connect(string name)

@@ -29,4 +29,30 @@ public class TimeAndSalesPanelTests
             connection.Disconnect();
         }
     }
+
+    // A trade that would merge with one shown before "Clear table" gets a row of its own.
+    [Fact]
+    public void A_trade_after_clearing_the_table_is_listed()
+    {
+        var connection = MiscTestVendor.Connect("time and sales clear");
+        try
+        {
+            var vendor = (MiscTestVendor)connection.Vendor;
+            vendor.SendSymbol("TS2", 10);
+            var panel = TablePanelHost.Open<TimeAndSalesPanel.TimeAndSalesPanel>("TimeAndSalesPanel");
+            panel.CurrentSymbol = connection.BusinessObjects.GetSymbol("TS2");
+            var time = DateTime.UtcNow;
+
+            vendor.SendLast("TS2", 10.25, 3, AggressorFlag.Buy, time);
+            Assert.Single(panel.Table.RowsArray);
+            panel.Table.ContextMenuItems.First(i => i.Action?.Method.Name == "OnClearTableItemClick").ExecuteAction();   // "Clear table"
+            vendor.SendLast("TS2", 10.25, 5, AggressorFlag.Buy, time);
+
+            Assert.Single(panel.Table.RowsArray);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
 }

@@ -386,10 +386,9 @@ namespace TimeAndSalesPanel
                 }
                 else
                 {
-                    // The history load starts before the rows limit is lifted. The background
-                    // thread adds rows while the remaining table settings are still changing.
+                    // The history load starts only after the table settings below and the
+                    // aggregation reset are applied.
                     TimeFormat = TIME_DATE_FORMAT;
-                    ReloadHistory(false);
                     // Saves the real-time limit so switching back can restore it.
                     prevRowsLimit = table.RowsLimit;
                     table.RowsLimit = 0;
@@ -406,6 +405,10 @@ namespace TimeAndSalesPanel
                 historyLoadingProgress = -1;
                 UpdatProgressLabel();
                 UpdateTableDataMessage();
+                if (dataMode == TimeSalesPanelDataMode.History)
+                {
+                    ReloadHistory(false);
+                }
             }
         }
 
@@ -793,8 +796,8 @@ namespace TimeAndSalesPanel
                         }
                         else
                         {
-                            // The merged object has no row yet (for example after a clear or mode
-                            // switch), so it is added as a fresh row.
+                            // The merged object has no row (AddItemToTable returned null for
+                            // it), so it is added as a fresh row.
                             businessObject = prevLastBusinessObject;
                         }
                     }
@@ -1190,6 +1193,8 @@ namespace TimeAndSalesPanel
         private void OnClearTableItemClick(NativeMenuItem item)
         {
             this.table?.ClearAll();
+            prevLastBusinessObject = null;
+            prevAggregatedRow = null;
         }
 
         private void OnRefreshTableItemClick(NativeMenuItem item)
@@ -1257,6 +1262,8 @@ namespace TimeAndSalesPanel
             AbortLoading();
 
             this.table.ClearAll();
+            prevLastBusinessObject = null;
+            prevAggregatedRow = null;
 
             // Before the plugin is attached to a window nothing is loaded; only the clear above
             // takes effect.
@@ -1332,7 +1339,7 @@ namespace TimeAndSalesPanel
                             businessObjects.Add(new TimeAndSalesBusinessObject(historyItem, symbol));
                         }
                     }
-                    if (showLevel1 && symbol.HistoryMetadata.AllowedHistoryTypesHistoryAggregationTick.Contains(HistoryType.Quote))
+                    if (showLevel1 && (symbol.HistoryMetadata?.AllowedHistoryTypesHistoryAggregationTick?.Contains(HistoryType.Quote) ?? false))
                     {
                         var historyRequestParameters = new HistoryRequestParameters(requestParameters)
                         {
