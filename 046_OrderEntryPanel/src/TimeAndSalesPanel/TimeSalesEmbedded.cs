@@ -21,6 +21,7 @@ namespace TimeAndSalesPanel
         private ToolBarRendererButtonItem BarSelect;
         private TimeSalesEmbeddedState state;
         private Symbol subscribedSymbol;
+        private readonly object subscriptionLock = new object();
 
         public new static PluginInfo GetInfo()
         {
@@ -373,36 +374,44 @@ namespace TimeAndSalesPanel
             if (symbol == null)
                 return;
 
-            if (symbol.VolumeType == SymbolVolumeType.TRUE_VOLUME)
+            lock (subscriptionLock)
             {
-                symbol.NewLast += Symbol_NewQuote;
-            }
-            else
-            {
-                symbol.NewQuote += Symbol_NewQuote;
-            }
+                UnsubscribeFromRealTimeQuotes();
 
-            // The subscribed symbol is kept so unsubscribing uses the same symbol and event even
-            // if the panel symbol changes later.
-            this.subscribedSymbol = symbol;
+                if (symbol.VolumeType == SymbolVolumeType.TRUE_VOLUME)
+                {
+                    symbol.NewLast += Symbol_NewQuote;
+                }
+                else
+                {
+                    symbol.NewQuote += Symbol_NewQuote;
+                }
+
+                // The subscribed symbol is kept so unsubscribing uses the same symbol and event even
+                // if the panel symbol changes later.
+                this.subscribedSymbol = symbol;
+            }
         }
 
         private void UnsubscribeFromRealTimeQuotes()
         {
-            if (subscribedSymbol == null)
-                return;
-
-            // The event to detach is picked by the same volume-type rule used when subscribing.
-            if (subscribedSymbol.VolumeType == SymbolVolumeType.TRUE_VOLUME)
+            lock (subscriptionLock)
             {
-                subscribedSymbol.NewLast -= Symbol_NewQuote;
-            }
-            else
-            {
-                subscribedSymbol.NewQuote -= Symbol_NewQuote;
-            }
+                if (subscribedSymbol == null)
+                    return;
 
-            this.subscribedSymbol = null;
+                // The event to detach is picked by the same volume-type rule used when subscribing.
+                if (subscribedSymbol.VolumeType == SymbolVolumeType.TRUE_VOLUME)
+                {
+                    subscribedSymbol.NewLast -= Symbol_NewQuote;
+                }
+                else
+                {
+                    subscribedSymbol.NewQuote -= Symbol_NewQuote;
+                }
+
+                this.subscribedSymbol = null;
+            }
         }
 
         private void Symbol_NewQuote(Symbol symbol, MessageQuote quote)
