@@ -148,6 +148,7 @@ namespace TorbeNia
                                         // Cached so it does not fire again until a handler removes
                                         // it.
                                         TriggeredAlertsCache.Add(alertItem);
+                                        alertItem.IsChecked = false;
                                         // Saved so the triggered state is persisted with the
                                         // settings.
                                         Application.Instance.Settings.SetSettingValue("pnlAlerts", AlertsContainer);
