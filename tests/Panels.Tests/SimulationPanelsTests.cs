@@ -143,4 +143,33 @@ public class SimulationPanelsTests
             simulator.GetType().GetMethod("RemoveSymbol")!.Invoke(simulator, new object[] { row });
         }
     }
+
+    [Fact]
+    public void Trading_simulator_stops_when_its_feed_drops_and_starts_again_when_it_reconnects()
+    {
+        var source = SimulationSourceVendor.CreateSymbol("TR");
+        var panel = PanelTests.Open<TradingSimulatorPanel.TradingSimulatorPanel>("TradingSimulatorPanel");
+        var simulator = Shared(typeof(TradingSimulatorPanel.TradingSimulatorPanel), "tradingSimulator");
+        Headless.Raise(panel.Window.Browser, "addtext");
+        var row = ((SymbolItem[])Get(simulator, "SymbolItems")).Last();
+        row.Symbol = source;
+        bool Simulating() => Core.Instance.Connections.All.Any(c => c.Id == "Trading Simulator" && c.Connected);
+        try
+        {
+            simulator.GetType().GetMethod("Start")!.Invoke(simulator, null);
+            Assert.True(Simulating());
+
+            source.Connection.Disconnect();
+            Assert.False(Simulating());
+            source.Connection.Connect();
+            WaitFor(Simulating, "the simulator's restart on the feed's reconnect");
+        }
+        finally
+        {
+            if (!source.Connection.Connected)
+                source.Connection.Connect();
+            Headless.Raise(panel.Window.Browser, "stoptext");
+            simulator.GetType().GetMethod("RemoveSymbol")!.Invoke(simulator, new object[] { row });
+        }
+    }
 }

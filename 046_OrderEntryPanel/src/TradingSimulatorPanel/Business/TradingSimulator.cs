@@ -114,10 +114,10 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
     }
 
     /// <summary>
-    /// True while any symbol is still a placeholder (Fake) whose feed is missing or not connected;
-    /// this gates both automatic start and the fall back to waiting.
+    /// True while any symbol's feed is missing or not connected, whether the symbol is resolved or
+    /// still a placeholder (Fake); this gates both automatic start and the fall back to waiting.
     /// </summary>
-    private bool NotAllConnectionsIsConnected => symbolItems.Any(x => x.Symbol.State == BusinessObjectState.Fake && (x.Symbol.Connection == null || x.Symbol.Connection.State != ConnectionState.Connected));
+    private bool NotAllConnectionsIsConnected => symbolItems.Any(x => x.Symbol != null && (x.Symbol.Connection == null || x.Symbol.Connection.State != ConnectionState.Connected));
 
     private readonly ConnectionStateObserver connectionStateObserver;
     private readonly IList<SymbolItem> symbolItems;
