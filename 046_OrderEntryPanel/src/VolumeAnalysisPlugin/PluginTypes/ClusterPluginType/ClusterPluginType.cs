@@ -142,20 +142,21 @@ internal sealed class ClusterPluginType : IPluginType
 		settingsButtonController.Click += (obj, ev1) => chart.CommandProcessor.ExecuteCommand(new OpenVolumeAnalysisSettingsChartCommand(chart, "Cluster"));
 
 		// Keeps the panel in step when contents change elsewhere, such as from the full settings
-		// screen or an applied template. The handler is never detached in Dispose, so the renderer
-		// keeps a reference to this panel after disposal.
-		clusterChartRenderer.OnContentsSettingsChanged += () =>
-		{
-			firstFootprintFirstContentVisibleCheckBox.Checked = clusterChartRenderer.FirstFootprintFirstContentEnabled;
-			firstFootprintSecondContentVisibleCheckBox.Checked = clusterChartRenderer.FirstFootprintSecondContentEnabled;
-			secondFootprintFirstContentVisibleCheckBox.Checked = clusterChartRenderer.SecondFootprintFirstContentEnabled;
-			secondFootprintSecondContentVisibleCheckBox.Checked = clusterChartRenderer.SecondFootprintSecondContentEnabled;
+		// screen or an applied template. The handler is detached in Dispose.
+		clusterChartRenderer.OnContentsSettingsChanged += ClusterChartRenderer_OnContentsSettingsChanged;
+	}
 
-			firstFootprintFirstContentDataSourceMode.SetValue((int)clusterChartRenderer.FirstFootprintFirstContentField);
-			firstFootprintSecondContentDataSourceMode.SetValue((int)clusterChartRenderer.FirstFootprintSecondContentField);
-			secondFootprintFirstContentDataSourceMode.SetValue((int)clusterChartRenderer.SecondFootprintFirstContentField);
-			secondFootprintSecondContentDataSourceMode.SetValue((int)clusterChartRenderer.SecondFootprintSecondContentField);
-		};
+	private void ClusterChartRenderer_OnContentsSettingsChanged()
+	{
+		firstFootprintFirstContentVisibleCheckBox.Checked = clusterChartRenderer.FirstFootprintFirstContentEnabled;
+		firstFootprintSecondContentVisibleCheckBox.Checked = clusterChartRenderer.FirstFootprintSecondContentEnabled;
+		secondFootprintFirstContentVisibleCheckBox.Checked = clusterChartRenderer.SecondFootprintFirstContentEnabled;
+		secondFootprintSecondContentVisibleCheckBox.Checked = clusterChartRenderer.SecondFootprintSecondContentEnabled;
+
+		firstFootprintFirstContentDataSourceMode.SetValue((int)clusterChartRenderer.FirstFootprintFirstContentField);
+		firstFootprintSecondContentDataSourceMode.SetValue((int)clusterChartRenderer.FirstFootprintSecondContentField);
+		secondFootprintFirstContentDataSourceMode.SetValue((int)clusterChartRenderer.SecondFootprintFirstContentField);
+		secondFootprintSecondContentDataSourceMode.SetValue((int)clusterChartRenderer.SecondFootprintSecondContentField);
 	}
 
 	/// <summary>
@@ -164,6 +165,7 @@ internal sealed class ClusterPluginType : IPluginType
 	/// </summary>
 	public void Dispose()
 	{
+		clusterChartRenderer.OnContentsSettingsChanged -= ClusterChartRenderer_OnContentsSettingsChanged;
 		visibleCheckBox.ValueChanged -= Visible_ValueChanged;
 		visibleCheckBox.Dispose();
 		firstFootprintFirstContentVisibleCheckBox.ValueChanged -= FirstFootprintFirstContentVisible_Changed;
