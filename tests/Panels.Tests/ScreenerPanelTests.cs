@@ -239,4 +239,19 @@ public class ScreenerPanelTests
         Assert.False(cache.RenameContainer("A", "B"));
         Assert.Equal(new[] { "A", "B" }, cache.Cache.Select(c => c.Name).Order());
     }
+
+    [Fact]
+    public void An_operand_value_beyond_the_decimal_range_gets_its_column()
+    {
+        var watchlist = TablePanelHost.Open<ScreenerWatchlist>("ScreenerWatchlistPanel");
+        var values = new Dictionary<string, IDictionary<string, object>>
+        {
+            ["SCR_A"] = new Dictionary<string, object> { [ScreenerTestVendor.LAST_PRICE] = 1e30 },
+            ["SCR_B"] = new Dictionary<string, object> { [ScreenerTestVendor.LAST_PRICE] = double.NaN },
+        };
+
+        watchlist.Populate(new PluginParameters().Add("OperandNames", new[] { ScreenerTestVendor.LAST_PRICE }).Add("OperandValuesBySymbolId", values));
+
+        Assert.Single(watchlist.Table.columns.OfType<TradingPlatform.PresentationLayer.Renderers.Table.TableColumnCustom>(), c => c.HeaderText == ScreenerTestVendor.LAST_PRICE);
+    }
 }

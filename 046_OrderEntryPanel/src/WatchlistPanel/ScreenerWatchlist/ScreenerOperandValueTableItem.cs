@@ -37,9 +37,16 @@ namespace WatchlistPanel.ScreenerWatchlist
                 if (operandValue is double doubleValue)
                 {
                     // Converting to decimal drops binary noise from the double text; a double
-                    // outside the decimal range throws OverflowException here.
-                    decimal truncatedDecimalValue = (decimal)doubleValue;
-                    operandFormattedValues[operandValueById.Key] = truncatedDecimalValue.ToString();
+                    // outside the decimal range (or NaN) is formatted as a double instead.
+                    if (Math.Abs(doubleValue) < (double)decimal.MaxValue)
+                    {
+                        decimal truncatedDecimalValue = (decimal)doubleValue;
+                        operandFormattedValues[operandValueById.Key] = truncatedDecimalValue.ToString();
+                    }
+                    else
+                    {
+                        operandFormattedValues[operandValueById.Key] = doubleValue.ToString();
+                    }
                     isDouble = true;
                 }
                 else
