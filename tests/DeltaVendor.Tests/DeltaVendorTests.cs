@@ -31,6 +31,15 @@ public sealed class DeltaVendorTests
     }
 
     [Fact]
+    public void PositionsAndOrdersSnapshotFrames_AreNotTakenForUpdates()
+    {
+        var adapter = new global::DeltaVendor.API.DeltaStreamConnectionAdapterPrivate(new System.Text.Json.JsonSerializerOptions(), "Delta", DeltaFixture.ApiKey);
+        foreach (var channel in new[] { "positions", "orders" })
+            Assert.False(adapter.TryParseMessage($"{{\"type\":\"{channel}\",\"action\":\"snapshot\",\"result\":[]}}", out _, out _), channel);
+        Assert.True(adapter.TryParseMessage("{\"type\":\"positions\",\"action\":\"update\"}", out _, out _));
+    }
+
+    [Fact]
     public void ListsSymbols_SearchesAndLooksThemUp()
     {
         var symbols = fixture.Connection.BusinessObjects.Symbols;

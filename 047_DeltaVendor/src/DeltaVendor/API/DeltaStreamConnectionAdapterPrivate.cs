@@ -32,7 +32,7 @@ internal class DeltaStreamConnectionAdapterPrivate : DeltaStreamConnectionAdapte
         message = null;
         string snapshot;
         // Position and order snapshots are recognised by an "action" value of "snapshot".
-        if (jsonDocument.RootElement.TryGetProperty(Snapshot, out JsonElement snapshotElement))
+        if (jsonDocument.RootElement.TryGetProperty(Action, out JsonElement snapshotElement))
             snapshot = snapshotElement.GetString();
         else
             snapshot = string.Empty; ;
