@@ -162,6 +162,9 @@ namespace DeltaVendor.Vendors
 
             // WebSocketRequest returns the type default when the reply is not a JsonDocument.
             var response = this.WebSocketRequest<DeltaWebSocketAuthorizationResponse>(loginRequest, cancellationToken);
+            if (response == null)
+                return false;
+
             if (!response.IsSucess)
                 message = response.Message;
 
