@@ -138,6 +138,7 @@ namespace DeltaVendor.WebServer
         /// </summary>
         internal virtual bool Connect(CancellationToken cancellationToken, out string error)
         {
+            this.LastErrorMessage = null;
             this.streamConnectionManager = StreamConnectionManager.StreamConnectionManagerFactory.RegisterListener(this.streamListener, new StreamConnectionManager.Models.StreamConnectionManagerConfig()
             {
                 Endpoint = this.settings.Ws,
