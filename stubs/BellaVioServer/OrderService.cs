@@ -41,6 +41,8 @@ public sealed partial class BackEnd
     public ConcurrentDictionary<string, string> AccountLinks { get; } = new();
     public ConcurrentDictionary<string, ServerOrder> Orders { get; } = new();
     public double CommissionPerContract { get; set; } = 2.5;
+    /// <summary>When a position lot opens (its DATE_OPENED, 24-hour clock as the client reads it).</summary>
+    public Func<DateTime> LotOpenTime { get; set; } = () => DateTime.UtcNow;
 
     private string Name(string key) => TradingNames.TryGetValue(key, out var name) ? name : null;
 
@@ -225,7 +227,7 @@ public sealed partial class BackEnd
                 lots.RemoveAt(0);
         }
         if (signed != 0)
-            lots.Add(new Lot(order.OrderId + "-" + order.Filled.ToString(CultureInfo.InvariantCulture), price, signed, DateTime.UtcNow, order.OrderId));
+            lots.Add(new Lot(order.OrderId + "-" + order.Filled.ToString(CultureInfo.InvariantCulture), price, signed, LotOpenTime(), order.OrderId));
         foreach (var client in Subscribers("SUBSCRIBE_ACCOUNT_BALANCE_UPDATE", order.Account))
             pushes.Add((client, new JObject { ["MESSAGE"] = Name("BalancePush"), ["BALANCES"] = new JArray(balance.ToJson()) }));
         foreach (var client in Subscribers("SUBSCRIBE_POSITIONS_UPDATE", order.Account))
@@ -242,7 +244,7 @@ public sealed partial class BackEnd
             ["POS"] = new JObject
             {
                 ["POSITION_ID"] = lot.Id, ["PRICE"] = lot.Price, ["QUANTITY"] = lot.Quantity, ["ORDER_REQUEST_ID"] = lot.OrderId,
-                ["DATE_OPENED"] = lot.Opened.ToString("yyyy-MM-dd-hh.mm.ss.ffffff", CultureInfo.InvariantCulture)
+                ["DATE_OPENED"] = lot.Opened.ToString("yyyy-MM-dd-HH.mm.ss.ffffff", CultureInfo.InvariantCulture)
             }
         }))
     };

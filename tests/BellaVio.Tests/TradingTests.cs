@@ -70,6 +70,16 @@ public sealed class TradingTests : IAsyncLifetime
     }
 
     [Fact]
+    public void PositionOpenedInTheAfternoon_CarriesItsOpenTime()
+    {
+        var opened = new DateTime(2025, 3, 3, 15, 30, 0, DateTimeKind.Utc);
+        server.LotOpenTime = () => opened;
+        Place(Side.Buy, Market, 1);
+
+        Assert.Equal(opened, WaitFor(() => connection.BusinessObjects.Positions.SingleOrDefault()).OpenTime);
+    }
+
+    [Fact]
     public void LimitOrderCrossingTheQuote_FillsAtOnce()
     {
         Assert.Equal(TradingOperationResultStatus.Success, Place(Side.Sell, Limit, 1, 5000).Status);

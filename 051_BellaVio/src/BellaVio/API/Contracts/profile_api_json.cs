@@ -63,7 +63,7 @@ namespace BellaVio.API.Contracts
                     ? (DateTime?)null
                     : !DateTime.TryParseExact(
                         s: OpenDate,
-                        format: "yyyy-MM-dd-hh.mm.ss.ffffff",
+                        format: "yyyy-MM-dd-HH.mm.ss.ffffff",
                         provider: CultureInfo.InvariantCulture,
                         style: DateTimeStyles.AdjustToUniversal,
                         result: out dt
