@@ -29,7 +29,8 @@ internal class ValratecQueryLastDataResult {
     /// <summary>
     /// Values run from From + 1 up to Limit. At Limit the range is fetched again and its From is
     /// returned. Example: From 5, Limit 7 yields 6, 7, then the new From. TryInitialize must have
-    /// succeeded first, because range is read here.
+    /// succeeded first, because range is read here. When the refresh fails, null is returned and
+    /// error tells why.
     /// </summary>
     internal long? Next(CancellationToken token, out string error)
     {
@@ -41,7 +42,11 @@ internal class ValratecQueryLastDataResult {
             long value = current;
             if (result <= value)
             {
-                Refresh(token, out error);
+                // A failed refresh hands out no number: current is the limit, already handed out.
+                if (!Refresh(token, out error))
+                {
+                    return null;
+                }
             }
             else
             {
@@ -54,19 +59,20 @@ internal class ValratecQueryLastDataResult {
         return result;
     }
 
-    private void Refresh(CancellationToken token, out string error)
+    private bool Refresh(CancellationToken token, out string error)
     {
-        range = query.Execute(token, out error);
-        // When the query fails, current keeps its previous value and range keeps whatever was
-        // returned.
-        if (range == null || !range.From.HasValue || !range.Limit.HasValue) {
+        ValratecLastDataRange fetched = query.Execute(token, out error);
+        // When the query fails, current and range keep their previous values.
+        if (fetched == null || !fetched.From.HasValue || !fetched.Limit.HasValue) {
             if (string.IsNullOrEmpty(error)) {
                 error = "결과가 없습니다.";
             }
 
-            return;
+            return false;
         }
 
+        range = fetched;
         current = range.From.Value;
+        return true;
     }
 }
