@@ -138,12 +138,11 @@ internal class ValratecTradingData : IDisposable {
             {
                 var levels = level.Side.GetValueOrDefault() == ValratecDepthLevelSide.Buy ? bidLevels : askLevels;
                 // Incremental updates carry only changed fields, so an unchanged price or size is
-                // copied from the stored level. Because this is an else-if, the size is copied
-                // only when the price did change.
+                // copied from the stored level. Price and size are checked independently.
                 if (!level.IsPriceChanged && levels.TryGetValue(level.Level.Value, out var previous)) {
                     level.Price = previous.Price;
                 }
-                else if (!level.IsSizeChanged && levels.TryGetValue(level.Level.Value, out previous)) {
+                if (!level.IsSizeChanged && levels.TryGetValue(level.Level.Value, out previous)) {
                     level.Size = previous.Size;
                 }
 
