@@ -65,11 +65,11 @@ internal class OrderGroupRequest : 낭냢
 			{
 				dictionary2[$"{v.낭냁()}{num}{v.낒냦()}"] = 낭냮.낿(item.Quantity.Value);
 			}
-			if (item.Duration.HasValue)
+			if (item.SymbolId != null)
 			{
 				dictionary2[$"{v.낭냁()}{num}{v.낒냳()}"] = v.낭냭() + item.SymbolId + v.낭너();
 			}
-			if (item.Quantity.HasValue)
+			if (item.Account != null)
 			{
 				dictionary2[$"{v.낭냁()}{num}{v.낒냒()}"] = v.낭냭() + item.Account + v.낭너();
 			}
