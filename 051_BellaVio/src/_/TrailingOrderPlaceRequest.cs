@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Globalization;
 using TradingPlatform.BusinessLayer;
 using 낭;
 using a;
@@ -22,9 +23,9 @@ internal class TrailingOrderPlaceRequest : OrderPlaceRequest
 		}
 		if (order.TrailOffset.HasValue)
 		{
-			// The offset is formatted by string interpolation rather than through 낭냮.낿 like the
+			// The offset is formatted here with the invariant culture rather than through 낭냮.낿 like the
 			// other numbers.
-			dictionary[v.낭냊()] = $"{v.낭냻()}{order.TrailOffset}";
+			dictionary[v.낭냊()] = $"{v.낭냻()}{order.TrailOffset.Value.ToString(CultureInfo.InvariantCulture)}";
 		}
 		return dictionary;
 	}
