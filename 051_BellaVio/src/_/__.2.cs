@@ -397,7 +397,7 @@ namespace 낭
                             {
                                 result = TradingOperationResult.CreateError(parameters.RequestId, cancelError);
                                 placeRequest = false;
-                                break;
+                                return result;
                             }
                         }
                         // The re-created requests copy price, quantity, side, type and duration
@@ -753,10 +753,7 @@ namespace 낭
             낭넑[] positionSets;
             string error;
             positionSets = this.client.낰(token, out error);
-            if (string.IsNullOrEmpty(error))
-            {
-                this.LoadPositionHistory(token, positionSets, null);
-            }
+            this.LoadPositionHistory(token, string.IsNullOrEmpty(error) ? positionSets : null, null);
             낭냪[] orderEvents = this.client.넌(token, out error);
             if (token.IsCancellationRequested)
             {
@@ -770,27 +767,27 @@ namespace 낭
             foreach (낭냪 orderEvent in orderEvents)
             {
                 DateTime? transactionTime = orderEvent.TransactionTime;
-                // Both bounds are inclusive. An event with no time fails the comparison and is
-                // skipped.
+                낭냀 calculator;
+                if (!this.pnlCalculators.낿(orderEvent.Symbol, out calculator))
+                {
+                    calculator = null;
+                }
+                // Both bounds are inclusive. An event with no time fails the comparison and
+                // produces no trade.
                 if (transactionTime >= parameters.From)
                 {
                     if (transactionTime <= parameters.To)
                     {
-                        낭냀 calculator;
-                        if (!this.pnlCalculators.낿(orderEvent.Symbol, out calculator))
-                        {
-                            calculator = null;
-                        }
                         MessageTrade trade;
                         if (this.TryCreateTrade(orderEvent, out trade))
                         {
                             trades.Add(trade);
                         }
-                        // The calculator is fed after the trade is built, for the same reason as
-                        // in the live update path.
-                        calculator?.낿(orderEvent);
                     }
                 }
+                // The calculator is fed after the trade is built, for the same reason as
+                // in the live update path.
+                calculator?.낿(orderEvent);
             }
             return trades;
         }
@@ -1049,7 +1046,7 @@ namespace 낭
                                 // The trailing stop level comes from the parent price and the
                                 // trail amount. It is later turned into a tick offset. For
                                 // example, price 100 and trail 2 at tick 0.25 give 8 ticks.
-                                stopPrice = (double)((decimal)order.Price.Value - (decimal)subOrder.TrailAmount.Value) * ((openOrder.Side == Side.Buy) ? 1 : -1);
+                                stopPrice = (double)((decimal)order.Price.Value - (decimal)subOrder.TrailAmount.Value * ((openOrder.Side == Side.Buy) ? 1 : -1));
                             }
                             // No bracket is added when the symbol or a tick range covering the
                             // price cannot be found.
