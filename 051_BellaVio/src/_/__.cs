@@ -247,7 +247,7 @@ internal class 낭넌:Vendor
 				}
 				// Only non-empty groups become a series. The expiration is the maturity date of
 				// the last option in the group that has one. If no option in the group has a
-				// maturity date, reading val.Value throws.
+				// maturity date, the expiration is left at its default value.
 				if(list3.Count>0)
 				{
 					MessageOptionSerie message=new MessageOptionSerie
@@ -256,7 +256,7 @@ internal class 낭넌:Vendor
 						Name=(group??a.v.냦()),
 						ExchangeId=requestParameters.ExchangeId,
 						UnderlierId=requestParameters.UnderlierId,
-						ExpirationDate=val.Value
+						ExpirationDate=val.GetValueOrDefault()
 					};
 					IDictionary<string,IList<낭냒>> dictionary;
 					if(!this.날낣.TryGetValue(requestParameters.UnderlierId,out dictionary))
