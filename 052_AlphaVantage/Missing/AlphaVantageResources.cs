@@ -2,8 +2,7 @@ namespace AlphaVantage.Net
 {
     /// <summary>
     /// The client's resource texts (the resource file is absent): the service's documented query names and values and
-    /// the media types APIClient tells apart. The client sends Compact as the data type and reads CSV rows back, so it
-    /// names the CSV format.
+    /// the media types APIClient tells apart. Full and Compact are the output sizes; the data type the client sends is csv.
     /// </summary>
     internal static class AlphaVantageResources
     {
@@ -13,7 +12,7 @@ namespace AlphaVantage.Net
         public const string GlobalQuote = "GLOBAL_QUOTE";
         public const string Market = "market";
         public const string Full = "full";
-        public const string Compact = "csv";
+        public const string Compact = "compact";
         public const string MediaTypeFufix = "text/csv";
         public const string MediaTypeJson = "application/json";
     }

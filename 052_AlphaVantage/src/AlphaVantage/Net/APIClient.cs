@@ -112,7 +112,7 @@ namespace AlphaVantage.Net
                 { OutputsizeParameter, AlphaVantageResources.Full },
                 { IntervalParameter, timeframe },
                 { ApiKeyParameter, apiKey },
-                { DataTypeParameter, AlphaVantageResources.Compact }
+                { DataTypeParameter, "csv" }
             }, onDataReceived, cancellationToken);
         }
 
@@ -128,7 +128,7 @@ namespace AlphaVantage.Net
                 { ToSymbolParameter, currency.ToCurrency },
                 { OutputsizeParameter, AlphaVantageResources.Full },
                 { ApiKeyParameter, apiKey },
-                { DataTypeParameter, AlphaVantageResources.Compact }
+                { DataTypeParameter, "csv" }
             }, onDataReceived, cancellationToken);
         }
 
@@ -143,7 +143,7 @@ namespace AlphaVantage.Net
                 { SymbolParameter, currency.FromCurrency },
                 { AlphaVantageResources.Market, currency.ToCurrency },
                 { ApiKeyParameter, apiKey },
-                { DataTypeParameter, AlphaVantageResources.Compact }
+                { DataTypeParameter, "csv" }
             }, onDataReceived, cancellationToken);
         }
 
@@ -159,7 +159,7 @@ namespace AlphaVantage.Net
                 { OutputsizeParameter, AlphaVantageResources.Full },
                 { IntervalParameter, interval },
                 { ApiKeyParameter, apiKey },
-                { DataTypeParameter, AlphaVantageResources.Compact }
+                { DataTypeParameter, "csv" }
             }, onDataReceived, cancellationToken);
         }
 
@@ -174,7 +174,7 @@ namespace AlphaVantage.Net
                 { SymbolParameter, symbol },
                 { OutputsizeParameter, AlphaVantageResources.Full },
                 { ApiKeyParameter, apiKey },
-                { DataTypeParameter, AlphaVantageResources.Compact }
+                { DataTypeParameter, "csv" }
             }, onDataReceived, cancellationToken);
         }
 
