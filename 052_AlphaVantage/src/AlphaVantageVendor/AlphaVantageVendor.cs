@@ -58,7 +58,7 @@ namespace AlphaVantageVendor
                             new SettingItemInteger(RealTimeDataFrequency, 1)
                             {
                                 Text = loc.key("Real time data streaming frequency (seconds)"),
-                                Relation = new SettingItemRelationEnability(RealTimeDataFrequency, new object[] { true }),
+                                Relation = new SettingItemRelationEnability(UseRealTimeData, new object[] { true }),
                                 Minimum = 1,
                                 Maximum = 100
                             }
@@ -148,6 +148,7 @@ namespace AlphaVantageVendor
                 // Cancel comes before Dispose so the polling loop observes cancellation.
                 this.cancellationTokenSource.Cancel();
                 this.cancellationTokenSource.Dispose();
+                this.cancellationTokenSource = null;
 			}
 
             this.ping?.Dispose();
