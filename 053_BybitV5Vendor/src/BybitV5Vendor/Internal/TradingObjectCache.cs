@@ -14,25 +14,31 @@ internal class TradingObjectCache<TCategory, TId, TItem> : IDisposable, IEnumera
 
   private readonly IDictionary<TCategory, IDictionary<TId, TItem>> _itemsByCategory;
 
-  internal void Add(TItem item) {
-    // The check and the insert are two separate steps, so two threads adding to a new category can
-    // each create a map, and the later store replaces the earlier one.
-    if(!_itemsByCategory.TryGetValue(item.Category, out var items)) {
-      _itemsByCategory[item.Category] = items = new ConcurrentDictionary<TId, TItem>();
-    }
+  private readonly object _sync = new object();
 
-    items[item.Id] = item;
+  internal void Add(TItem item) {
+    // The check and the insert are two separate steps, so they run under a lock to keep two threads
+    // adding to a new category from each creating a map.
+    lock(_sync) {
+      if(!_itemsByCategory.TryGetValue(item.Category, out var items)) {
+        _itemsByCategory[item.Category] = items = new ConcurrentDictionary<TId, TItem>();
+      }
+
+      items[item.Id] = item;
+    }
   }
 
   internal void Remove(TItem item) {
-    if(!_itemsByCategory.TryGetValue(item.Category, out var items)) {
-      return;
-    }
+    lock(_sync) {
+      if(!_itemsByCategory.TryGetValue(item.Category, out var items)) {
+        return;
+      }
 
-    items.Remove(item.Id);
+      items.Remove(item.Id);
 
-    if(items.Count == 0) {
-      _itemsByCategory.Remove(item.Category);
+      if(items.Count == 0) {
+        _itemsByCategory.Remove(item.Category);
+      }
     }
   }
 
@@ -43,17 +49,19 @@ internal class TradingObjectCache<TCategory, TId, TItem> : IDisposable, IEnumera
   }
 
   internal bool Remove(TCategory category, TId id) {
-    if(!_itemsByCategory.TryGetValue(category, out var items)) {
-      return false;
-    }
+    lock(_sync) {
+      if(!_itemsByCategory.TryGetValue(category, out var items)) {
+        return false;
+      }
 
-    if(!items.Remove(id)) {
-      return false;
-    }
+      if(!items.Remove(id)) {
+        return false;
+      }
 
-    // Returns true once the item is removed, since an emptied category is also taken out of the
-    // outer map.
-    return items.Count != 0 || _itemsByCategory.Remove(category);
+      // Returns true once the item is removed, since an emptied category is also taken out of the
+      // outer map.
+      return items.Count != 0 || _itemsByCategory.Remove(category);
+    }
   }
 
   public IEnumerator<TItem> GetEnumerator() {
