@@ -138,7 +138,7 @@ namespace TDAmeritradeVendor
             System.Threading.CancellationToken cancellationToken)
         {
             // The delete response is typed as string only to reuse Request; the call throws on a
-            // failed status, and the body is then still read and parsed as JSON.
+            // failed status, and an empty body is not parsed as JSON.
             Request<string>(HttpMethod.Delete,
                 a.k.넌넊() + accountIdentifier + a.k.넌냒() + orderIdentifier,
                 token, null, cancellationToken);
@@ -211,6 +211,9 @@ namespace TDAmeritradeVendor
             // not read.
             if (!response.IsSuccessStatusCode)
                 throw new Exception(response.ReasonPhrase ?? response.StatusCode.ToString());
+
+            if (response.StatusCode == System.Net.HttpStatusCode.NoContent || response.Content.Headers.ContentLength == 0)
+                return default!;
 
             var result = response.Content.ReadFromJsonAsync<TResponse>(cancellationToken);
 

@@ -132,7 +132,8 @@ public sealed class TDAmeritradeBroker : LocalServer
             if (request.Method == "DELETE")
             {
                 Orders.TryRemove(id, out _);
-                return Json(new JValue((object)null));
+                // the broker answers a cancel with an empty body
+                return new HttpResponseData(200, string.Empty);
             }
         }
 
