@@ -23,7 +23,8 @@ namespace TDAmeritradeVendor
             {
                 var symbolInfo = this.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = ticker });
                 if (symbolInfo != null)
-                    list.Add(symbolInfo);
+                    lock (list)
+                        list.Add(symbolInfo);
             });
             return list;
         }
@@ -433,7 +434,7 @@ namespace TDAmeritradeVendor
                             instrument = new RestApi.AmeritradeInstrument
                             {
                                 symbol = instrument.symbol,
-                                assetType = instrument.assetType
+                                assetType = Convert(instrument.assetType)
                             }
                         }
                     },
@@ -454,7 +455,7 @@ namespace TDAmeritradeVendor
                             instrument = new RestApi.AmeritradeInstrument
                             {
                                 symbol = instrument.symbol,
-                                assetType = instrument.assetType
+                                assetType = Convert(instrument.assetType)
                             }
                         }
                     },
@@ -475,7 +476,7 @@ namespace TDAmeritradeVendor
                             instrument = new RestApi.AmeritradeInstrument
                             {
                                 symbol = instrument.symbol,
-                                assetType = instrument.assetType
+                                assetType = Convert(instrument.assetType)
                             }
                         }
                     },
