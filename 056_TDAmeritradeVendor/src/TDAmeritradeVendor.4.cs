@@ -203,7 +203,7 @@ namespace TDAmeritradeVendor
 
       if (item.Account.positions == null)
 
-       foreach (var positionId in 낯넊.Keys.Where(key => !key.Contains(item.Account.accountId)).ToArray())
+       foreach (var positionId in 낯넊.Keys.Where(key => key.EndsWith(a.k.낒넑() + item.Account.accountId)).ToArray())
        {
         낯넊.TryRemove(positionId, out _);
 
