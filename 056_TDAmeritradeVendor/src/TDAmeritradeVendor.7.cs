@@ -88,21 +88,21 @@ namespace TDAmeritradeVendor
 
             string tinyPeriod;
             // Bar size maps to a one-letter code, and the multiplier is appended after it in the
-            // request. Example: 5-minute bars give "m1" + "5" = "m15". Any other base period
+            // request. Example: 5-minute bars give "m" + "5" = "m5". Any other base period
             // throws before anything is sent.
             switch (aggregation.Period.BasePeriod)
             {
                 case BasePeriod.Minute:
-                    tinyPeriod = "m1";
+                    tinyPeriod = "m";
                     break;
                 case BasePeriod.Day:
-                    tinyPeriod = "d1";
+                    tinyPeriod = "d";
                     break;
                 case BasePeriod.Week:
-                    tinyPeriod = "w1";
+                    tinyPeriod = "w";
                     break;
                 case BasePeriod.Month:
-                    tinyPeriod = "n1";
+                    tinyPeriod = "n";
                     break;
                 default:
                     throw new Exception("未知的cycle");
