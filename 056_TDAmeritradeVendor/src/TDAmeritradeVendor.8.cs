@@ -41,7 +41,7 @@ namespace TDAmeritradeVendor
 				double x = q[Fields.BidPrice()]?.Value<double>() ?? u?.Bid ?? double.NaN;
 				double y = q[Fields.BidSize()]?.Value<long>() ?? u?.BidSize ?? double.NaN;
 				Quote z = new Quote(t, x, y, v, w, Core.Instance.TimeUtils.DateTimeUtcNow);
-				if (!double.IsNaN(z.BidSize) || !double.IsNaN(z.BidSize))
+				if (!double.IsNaN(z.Bid) || !double.IsNaN(z.Ask) || !double.IsNaN(z.BidSize) || !double.IsNaN(z.AskSize))
 				{
 					base.PushMessage(z);
 				}
