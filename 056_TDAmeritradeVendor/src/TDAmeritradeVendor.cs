@@ -295,9 +295,14 @@ namespace TDAmeritradeVendor
             }
 
             if (!result.Any()) return result;
-            // Keeps the first container per Id, so only the earliest of the seven days (three days
-            // back) supplies the schedule for that Id.
-            return result.GroupBy(a => a.Id).Select(a => a.First()).ToList();
+            // Keeps the first container per Id and gathers the session sets of all seven days into
+            // it, so every weekday keeps its schedule for that Id.
+            return result.GroupBy(a => a.Id).Select(a =>
+            {
+                var merged = a.First();
+                merged.SessionsSets = a.SelectMany(b => b.SessionsSets).ToArray();
+                return merged;
+            }).ToList();
         }
 
     /// <inheritdoc />
