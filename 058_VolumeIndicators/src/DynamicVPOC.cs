@@ -364,7 +364,7 @@ namespace VolumeIndicators
 
                 if (settings.TryGetValue(SESSION_TEMPLATE_NAME_SI, out item))
                 {
-                    var containerId = item.GetValue<string>();
+                    var containerId = item.GetValue<string>() ?? CHART_SESSION_CONTAINER_SELECT_ITEM;
                     if (containerId != this.specifiedSessionContainerId)
                     {
                         this.specifiedSessionContainerId = containerId;
