@@ -316,7 +316,9 @@ namespace VolumeIndicators
 				int currentBarIndex = 0;
 				var currentBarTime = this.HistoricalData[currentBarIndex, SeekOriginHistory.Begin].TimeLeft;
 				int nextBarIndex = 1;
-				var nextBarTime = this.HistoricalData[nextBarIndex, SeekOriginHistory.Begin].TimeLeft;
+				var nextBarTime = nextBarIndex < this.HistoricalData.Count
+					? this.HistoricalData[nextBarIndex, SeekOriginHistory.Begin].TimeLeft
+					: DateTime.MaxValue;
 
 				var historyAggregationTick = new HistoryAggregationTick(Symbol.HistoryType);
 

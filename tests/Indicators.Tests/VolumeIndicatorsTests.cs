@@ -103,6 +103,20 @@ public class VolumeIndicatorsTests
     }
 
     [Fact]
+    public void CommitmentOfTraders_LoadsAHistoryOfOneBar()
+    {
+        var symbol = TestMarket.AddSymbol(0.25, TestMarket.MinuteBars(Start, new double[] { 100 }, new double[] { 3 }),
+            new List<HistoryItemLast> { TestMarket.Tick(Start.AddSeconds(1), 100.0, 3, AggressorFlag.Buy) });
+        var history = symbol.GetHistory(Period.MIN1, Start);
+        var indicator = Create("COT High/Low");
+        indicator.CurrentChart = new TestChart(history);
+
+        history.AddIndicator(indicator);
+        TestMarket.WaitFor(() => TestMarket.GetField<object>(indicator, "state").ToString() == "LoadedSuccessfully", "the tick history");
+        history.RemoveIndicator(indicator);
+    }
+
+    [Fact]
     public void TradesFlow_KeepsLiveTradesNewestFirst_MergesThoseOfOneTimeSlotPriceAndSide_AndPaintsThem()
     {
         var symbol = TestMarket.AddSymbol(0.25, TestMarket.MinuteBars(Start, new double[] { 100 }, new double[] { 1 }));
