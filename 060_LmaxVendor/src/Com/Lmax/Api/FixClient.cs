@@ -73,6 +73,9 @@ namespace LMAXVendor
 
         // Таймаут ожидания логона при Start() — чтобы не зависнуть намертво
         private const int LogonTimeoutSec = 30;
+
+        // How long a trade capture request waits for its next report
+        private const int ReportTimeoutSec = 30;
         #endregion
         #region Поля
 
@@ -311,13 +314,13 @@ namespace LMAXVendor
             Unsubscribe();
         }
         /// <summary>
-        /// Disconnects only while logged on; exceptions are swallowed so disposal never throws.
+        /// Disconnects while an initiator exists; exceptions are swallowed so disposal never throws.
         /// </summary>
         public void Dispose()
         {
             try
             {
-                if (IsLoggedOn)
+                if (_initiator != null)
                     Disconnect();
             }
             catch
@@ -350,13 +353,14 @@ namespace LMAXVendor
                 return new List<LMAXFixTrade>();
             }
 
+            string reqId = null;
             try
             {
                 QuickFix.Session s = lookupSession();
                 if (s != null)
                 {
                     // The counter is read before sending and raised only after a successful send.
-                    string reqId = _reqCounter + "TC";
+                    reqId = _reqCounter + "TC";
 
                     // Создание сообщения TradeCaptureReportRequest
 
@@ -386,12 +390,24 @@ namespace LMAXVendor
                     s.Send(request);
                     _reqCounter++;
 
-                    // There is no timeout here; if neither a last report nor an ending ack comes,
-                    // this loop never ends.
-                    while (!tradeCaptureState.IsComplete)
+                    // The wait ends when the session drops or when no report has come for
+                    // ReportTimeoutSec, so a server that never sends a last report or an ending
+                    // ack does not hold the caller forever.
+                    int received = 0;
+                    DateTime lastReport = DateTime.Now;
+                    while (!tradeCaptureState.IsComplete && IsLoggedOn)
                     {
+                        if (tradeCaptureState.Messages.Count != received)
+                        {
+                            received = tradeCaptureState.Messages.Count;
+                            lastReport = DateTime.Now;
+                        }
+                        else if ((DateTime.Now - lastReport).TotalSeconds > ReportTimeoutSec)
+                            break;
                         Thread.Sleep(50);
                     }
+                    if (!tradeCaptureState.IsComplete)
+                        throw new InvalidOperationException("Session lost or no report before the trade capture request completed");
 
                     List<LMAXFixTrade> result = new List<LMAXFixTrade>();
                     for (int i = 0; i < tradeCaptureState.Messages.Count; i++)
@@ -420,8 +436,11 @@ namespace LMAXVendor
                 }
                 return null;
             }
-            catch
+            catch (Exception ex)
             {
+                Core.Instance.Loggers.Log(ex, null, LoggingLevel.Error);
+                if (reqId != null)
+                    _pending.Remove(reqId);
             }
             return null;
         }
@@ -604,6 +623,8 @@ namespace LMAXVendor
 
                             if (noMDEntries.IsSetField(Tags.MDEntryDate))
                                 timeUtc = noMDEntries.GetDateOnly(Tags.MDEntryDate);
+                            else if (noMDEntries.IsSetField(Tags.MDEntryTime))
+                                timeUtc = timeUtc.Date;
                             PricePoint point;
                             if (noMDEntries.IsSetField(Tags.MDEntryTime))
                             {
