@@ -425,7 +425,8 @@ namespace Com.Lmax.Api
 				// ends the paging.
 				search_callback = delegate (List<Instrument> instruments, bool reachedEnd)
 				{
-					newInstruments.AddRange(instruments);
+					lock (newInstruments)
+						newInstruments.AddRange(instruments);
 					if (reachedEnd && instruments.Count > 0)
 					{
 						Instrument lastInstrument = instruments[instruments.Count - 1];
@@ -441,10 +442,9 @@ namespace Com.Lmax.Api
 				};
 
 				m_ssnLmaxSession.SearchInstruments(new SearchRequest(SearchRequest.All), search_callback, failure_callback);
-				// Polls every 200 ms but stops waiting after 30 ms, so the list can be returned
-				// before all pages have arrived; late pages still append to newInstruments from
-				// the callback.
-				LmaxClient.WaitForExit(200, 30, exit_wait);
+				// Polls every 200 ms for at most MAX_CONNECT_TIMEOUT_SEC; pages that arrive later
+				// still append to newInstruments from the callback but are not used below.
+				LmaxClient.WaitForExit(200, MAX_CONNECT_TIMEOUT_SEC * 1000, exit_wait);
 			}
 			catch (Exception ex)
 			{
@@ -456,7 +456,11 @@ namespace Com.Lmax.Api
 			m_dctInstrumentNameById.Clear();
 			m_dctInstrumentIdByName.Clear();
 
-			foreach (Instrument instrument in newInstruments)
+			List<Instrument> loadedInstruments;
+			lock (newInstruments)
+				loadedInstruments = new List<Instrument>(newInstruments);
+
+			foreach (Instrument instrument in loadedInstruments)
 			{
 				// The lookup key is upper-case, so callers of GetInstrument(string) and
 				// GetInstrumentID must pass upper-case symbols.
@@ -467,7 +471,7 @@ namespace Com.Lmax.Api
 				this.m_dctInstrumentIdByName[instrument.Id] = instrument;
 			}
 
-			return newInstruments;
+			return loadedInstruments;
 		}
 
 		/// <summary>
@@ -1256,9 +1260,9 @@ namespace Com.Lmax.Api
 			}
 
 			// WaitForExit takes (sleep, timeout), so this polls every 10 ms for at most
-			// SLEEP_CONNECT_TIMEOUT, that is 100 ms, for the instruction to be accepted or failed;
-			// the cancel, amend and close paths allow 1000 ms.
-			LmaxClient.WaitForExit(10, LmaxClient.SLEEP_CONNECT_TIMEOUT, exit_wait);
+			// 1000 ms for the instruction to be accepted or failed, as the cancel, amend and
+			// close paths do.
+			LmaxClient.WaitForExit(10, 1000, exit_wait);
 			if (!isCompleted)
 			{
 				error = "Unable to initiate order placing process. Please try later";
@@ -1599,12 +1603,12 @@ namespace Com.Lmax.Api
 		/// <param name="callback"></param>
 		private static void WaitForExit(int sleepTime, int timeoutMs, ExitWaitDelegate callback)
 		{
-			// The wait runs on a pool task and Wait(timeoutMs) only stops waiting for it; on
-			// timeout the polling task keeps looping until the callback turns true, so a condition
-			// that never becomes true leaves that task sleeping in a loop.
+			// The wait runs on a pool task; the polling loop itself also stops once timeoutMs has
+			// passed, so a condition that never becomes true does not keep the task running.
+			DateTime dtStart = DateTime.Now;
 			Task.Factory.StartNew(() =>
 			{
-				while (!callback())
+				while (!callback() && (DateTime.Now - dtStart).TotalMilliseconds < timeoutMs)
 					Thread.Sleep(sleepTime);
 			}).Wait(timeoutMs);
 		}
