@@ -134,10 +134,11 @@ namespace LMAXVendor
 					try
 					{
 						var serverTime = Core.Instance.TimeUtils.DateTimeUtcNow;
-						// The window runs from 22:00 UTC yesterday to 21:59:59.999 today, e.g. now
+						// The window runs from the last 22:00 UTC to 21:59:59.999 of the next day, e.g. now
 						// 2 Mar 10:00 gives 1 Mar 22:00 to 2 Mar 21:59:59.999.
-						var previusClose = new DateTime(serverTime.Year, serverTime.Month, serverTime.Day).AddDays(-1).AddHours(22);
-						var close = new DateTime(serverTime.Year, serverTime.Month, serverTime.Day).AddHours(22).AddMilliseconds(-1);
+						var tradingDay = serverTime.AddHours(2);
+						var previusClose = new DateTime(tradingDay.Year, tradingDay.Month, tradingDay.Day).AddDays(-1).AddHours(22);
+						var close = new DateTime(tradingDay.Year, tradingDay.Month, tradingDay.Day).AddHours(22).AddMilliseconds(-1);
 						var reportType = Core.Instance.ReportTypes.FirstOrDefault(rep => rep.Id == 3);
 						// Returning here skips the push for this tick; the finally still clears
 						// the in-progress flag.
@@ -150,9 +151,8 @@ namespace LMAXVendor
 						{
 							foreach (var row in report.Rows)
 							{
-								// Takes absolute values, so losses add to the sum instead of
-								// cancelling gains.
-								sum += Math.Abs((double)row.Cells[3].Value);
+								// Takes signed values, so losses cancel gains.
+								sum += (double)row.Cells[3].Value;
 							}
 							rows = report.Rows.Count;
 						}
