@@ -8,6 +8,7 @@ namespace LMAXVendor
         internal const string LimitOrder = TradingPlatform.BusinessLayer.OrderType.Limit;
         internal const string StopOrder = TradingPlatform.BusinessLayer.OrderType.Stop;
         internal const string StopLimitOrder = TradingPlatform.BusinessLayer.OrderType.StopLimit;
+        internal const string MarketOrder = TradingPlatform.BusinessLayer.OrderType.Market;
 
         /// <summary>The order types LMAXVendor.PlaceOrder places, their ids those it compares, with the durations the toolkit maps.</summary>
         internal static IList<OrderType> Allowed()

@@ -98,6 +98,7 @@ namespace LMAXVendor
 				case OrderType.STP_LIM:
 					return OrderTypePatterns.LimitOrder;
 				case OrderType.MARKET_ORDER:
+					return OrderTypePatterns.MarketOrder;
 				case OrderType.STP:
 					return OrderTypePatterns.StopOrder;
 				case OrderType.STOP_LIMIT:
