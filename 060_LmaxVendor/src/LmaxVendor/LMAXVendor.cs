@@ -1000,7 +1000,7 @@ namespace LMAXVendor
 
             // The last book event is always cached for later subscribers, but quotes are sent only
             // while OneLevel is on.
-            if (!temp.낒낼냧)
+            if (!temp.낒낼냧 && !temp.낒낼냪)
             {
                 return;
             }
@@ -1424,6 +1424,7 @@ namespace LMAXVendor
                 // The client call returns an error text, and an empty result means success.
                 if (!string.IsNullOrEmpty(requestId))
                 {
+                    this.close2SLOrders.Remove(order.OrderId);
                     result = TradingOperationResult.CreateError(request.RequestId, requestId);
                 }
             }
@@ -1577,6 +1578,7 @@ namespace LMAXVendor
 
                 if (!string.IsNullOrEmpty(requestId))
                 {
+                    this.close2SLOrders.Remove(order.OrderId);
                     result = TradingOperationResult.CreateError(request.RequestId, requestId);
                 }
             }
@@ -1673,6 +1675,7 @@ namespace LMAXVendor
 
                 if (!string.IsNullOrEmpty(error))
                 {
+                    this.close2SLOrders.Remove(order.OrderId);
                     result = TradingOperationResult.CreateError(
                         modifyData.RequestId,
                         error);
@@ -1969,9 +1972,8 @@ namespace LMAXVendor
                     continue;
                 }
 
-                // This starting value is overwritten by the first resolver lookup below; it
-                // survives only in the sense that the loop then keeps the resolver's last answer,
-                // which is 0.0 if all 30 tries fail.
+                // This starting value is kept when every resolver lookup below returns 0.0;
+                // otherwise the first non-zero answer from the resolver replaces it.
                 double openPrice = (double?)order_bid1.StopReferencePrice ?? tempPosItem.OpenPrice;
 
                 // Polls the resolver for the open price up to 30 times, 100 ms apart, so one
@@ -1979,9 +1981,12 @@ namespace LMAXVendor
                 // price.
                 for (int i = 0; i < 30; i++)
                 {
-                    openPrice = this.instrumentResolver.낒(order_bid1.OrderId);
-                    if (openPrice != 0.0)
+                    double resolvedPrice = this.instrumentResolver.낒(order_bid1.OrderId);
+                    if (resolvedPrice != 0.0)
+                    {
+                        openPrice = resolvedPrice;
                         break;
+                    }
                     Thread.Sleep(100);
                 }
 
