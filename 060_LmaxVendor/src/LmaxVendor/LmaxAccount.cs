@@ -163,8 +163,8 @@ namespace LMAXVendor
         /// </summary>
         protected void Login()
         {
-            this.MainBrowserForm.Browser.UpdateHtml("UserName", HtmlAction.InnerText, "'" + connectionParameters.UserName + "'");
-            this.MainBrowserForm.Browser.UpdateHtml("Password", HtmlAction.InnerText, "'" + connectionParameters.Password + "'");
+            this.MainBrowserForm.Browser.UpdateHtml("UserName", HtmlAction.InnerText, "'" + connectionParameters.UserName?.Replace("\\", "\\\\").Replace("'", "\\'").Replace("\"", "\\\"") + "'");
+            this.MainBrowserForm.Browser.UpdateHtml("Password", HtmlAction.InnerText, "'" + connectionParameters.Password?.Replace("\\", "\\\\").Replace("'", "\\'").Replace("\"", "\\\"") + "'");
             // The credentials are dropped right after use, so a second Login call without a new
             // Connect would fail on null.
             connectionParameters = null;
