@@ -131,9 +131,8 @@ namespace TradingPlatform.DataLayer.ExternalMarketDataVendor
                 // The predicate is called with the platform symbol id, not the vendor id.
                 if (requestParameters.Aggregation is HistoryAggregationTick && m_allowCalculateQuoteAssetVolumePredicate != null && m_allowCalculateQuoteAssetVolumePredicate(requestParameters.SymbolId))
                 {
-                    // Cast throws if an item is not HistoryItemLast; the catch below then turns
-                    // the whole load into an empty list.
-                    foreach (HistoryItemLast tick in loadedValues.Cast<HistoryItemLast>())
+                    // Only items that are a HistoryItemLast get the quote asset volume.
+                    foreach (HistoryItemLast tick in loadedValues.OfType<HistoryItemLast>())
                     {
                         // For example, price 50000 and volume 0.2 give a quote asset volume of
                         // 10000.

@@ -119,13 +119,13 @@ internal sealed class QuantowerExternalMarketDataVendor : IExternalMarketDataVen
                     $"Count: {result.Count}, Elapsed Time: {sw.ElapsedMilliseconds}ms",
                 TradingPlatform.BusinessLayer.LoggingLevel.System);
 
-            // Quote-asset volume is computed only for tick aggregation, because the cast below
-            // assumes every item is a HistoryItemLast. The predicate gets the local id, not the
+            // Quote-asset volume is computed only for tick aggregation, and only for items that
+            // are a HistoryItemLast. The predicate gets the local id, not the
             // gateway id.
             if (requestParameters.Aggregation is HistoryAggregationTick && allowCalculateQuoteAssetVolumePredicate?.Invoke(requestParameters.SymbolId) == true)
             {
                 // For example, price 2.5 and volume 4 give a quote-asset volume of 10.
-                foreach (var historyItemLast in result.Cast<HistoryItemLast>())
+                foreach (var historyItemLast in result.OfType<HistoryItemLast>())
                     historyItemLast.QuoteAssetVolume = historyItemLast.Price * historyItemLast.Volume;
             }
 
