@@ -10,10 +10,10 @@ namespace RTD.Tests;
 /// fields and the EasyRTD subscriptions (symbol by property, accounts, history value, symbol search, timer).</summary>
 public class FactoryTopicsTests
 {
-    private static string AddAccount(double balance)
+    private static string AddAccount(double balance, List<AdditionalInfoItem> info = null)
     {
         string id = "A" + Guid.NewGuid().ToString("N")[..8];
-        ExcelSide.Vendor.Push(new MessageAccount { AccountId = id, AccountName = id, Balance = balance });
+        ExcelSide.Vendor.Push(new MessageAccount { AccountId = id, AccountName = id, Balance = balance, AccountAdditionalInfo = info });
         ExcelSide.WaitFor(() => Core.Instance.Accounts.Any(a => a.Id == id));
         return id;
     }
@@ -53,6 +53,16 @@ public class FactoryTopicsTests
         Assert.Contains(account, Assert.IsType<RtdMessageDataUpdate<string>>(excel.Next(4)).Data);
         string added = AddAccount(1);
         Assert.Contains(added, Assert.IsType<RtdMessageDataUpdate<string>>(excel.Next(4)).Data);
+    }
+
+    // Job: an account's additional figure held as a decimal is sent as a number.
+    [Fact]
+    public void AccountKind_DecimalAdditionalInfo()
+    {
+        using var excel = new ExcelSide();
+        string account = AddAccount(1, new() { new AdditionalInfoItem { Id = "Margin", DataType = ComparingType.Decimal, Value = 12.5m } });
+        excel.Connect(8, 낖.냯, account, "Margin", ExcelSide.Market.Name);
+        Assert.Equal(12.5, Assert.IsType<RtdMessageDataUpdate<double>>(excel.Next(8)).Data);
     }
 
     // Job: a history value (the newest one-minute bar's close) through the core's history.

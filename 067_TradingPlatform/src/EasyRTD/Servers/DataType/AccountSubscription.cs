@@ -108,9 +108,9 @@ namespace EasyRTD.Servers.DataType
                             case ComparingType.Double:
                             case ComparingType.Float:
                             case ComparingType.Decimal:
-                                // An unboxing cast: it throws if the boxed value is not exactly a
-                                // double.
-                                valueData = (double)additionalInfo.Value;
+                                // A numeric conversion: a boxed float, decimal or double is
+                                // converted to a double.
+                                valueData = Convert.ToDouble(additionalInfo.Value);
                                 break;
                             default:
                                 data = additionalInfo.Value.ToString();
