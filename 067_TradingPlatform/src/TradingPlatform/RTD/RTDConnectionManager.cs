@@ -45,7 +45,10 @@ public sealed class RTDConnectionManager : IDisposable
 						};
 						Server.ExcelConnection connection = new Server.ExcelConnection(stream, dataProviders);
 						connection.Disconnected += OnConnectionDisconnected;
-						connections.Add(connection);
+						lock (connections)
+						{
+							connections.Add(connection);
+						}
 					}
 					catch (Exception exception)
 					{
@@ -73,7 +76,12 @@ public sealed class RTDConnectionManager : IDisposable
 	public void RemoveDataProvider(string id)
 	{
 		dataProviders.TryRemove(id, out var _);
-		foreach (Server.ExcelConnection item in connections)
+		Server.ExcelConnection[] snapshot;
+		lock (connections)
+		{
+			snapshot = connections.ToArray();
+		}
+		foreach (Server.ExcelConnection item in snapshot)
 		{
 			item.RemoveDataProvider(id);
 		}
@@ -81,7 +89,10 @@ public sealed class RTDConnectionManager : IDisposable
 
 	private void OnConnectionDisconnected(Server.ExcelConnection connection)
 	{
-		connections.Remove(connection);
+		lock (connections)
+		{
+			connections.Remove(connection);
+		}
 		connection.Disconnected -= OnConnectionDisconnected;
 		connection.Dispose();
 	}
@@ -110,11 +121,16 @@ public sealed class RTDConnectionManager : IDisposable
 				Core.Instance.Loggers.Log(exception);
 			}
 		}
-		foreach (Server.ExcelConnection item in connections)
+		Server.ExcelConnection[] snapshot;
+		lock (connections)
+		{
+			snapshot = connections.ToArray();
+			connections.Clear();
+		}
+		foreach (Server.ExcelConnection item in snapshot)
 		{
 			item.Disconnected -= OnConnectionDisconnected;
 			item.Dispose();
 		}
-		connections.Clear();
 	}
 }
