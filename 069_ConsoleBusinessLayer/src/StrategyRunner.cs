@@ -366,7 +366,7 @@ public  sealed  class StrategyRunner
                         {
                             // The token source is disposed before it is removed from the map. A
                             // concurrent cancel that already fetched it may then call Cancel on a
-                            // disposed source, and that exception is not caught.
+                            // disposed source, and the cancel handler ignores that exception.
                             welvanix.Dispose();
                             cstForProcessingRequests.TryRemove(getUserTrades.RequestId, out _);
                         }
@@ -489,7 +489,14 @@ public  sealed  class StrategyRunner
 
                     System.Console.WriteLine("Cancel request: " + backtestingRequestCancel.RequestId);
 
-                    welvanix.Cancel();
+                    try
+                    {
+                        welvanix.Cancel();
+                    }
+                    catch (ObjectDisposedException)
+                    {
+                        // The request finished and released its token source in the meantime.
+                    }
                 }
                 break;
         }
