@@ -60,9 +60,8 @@ namespace DxFeed.Entity.Producers
         internal override IList<InstrumentProfile> FindAllSymbols(string[] symbols, CancellationToken cancellationToken)
         {
             var result = new List<InstrumentProfile>();
-            // This empty type list makes FindSymbol above return nothing, so every entry of the
-            // result comes from no match.
-            var instrumentTypes = new string[] { };
+            // Every type present in the cache is passed, so FindSymbol above filters on no type.
+            var instrumentTypes = SymbolsCache.Values.SelectMany(p => p.GetInstrumentTypes()).Distinct().ToArray();
             foreach (var sym in symbols)
             {
                 var resultSymbols = FindSymbol(sym, instrumentTypes, cancellationToken);
