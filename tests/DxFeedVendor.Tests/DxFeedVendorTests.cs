@@ -161,4 +161,18 @@ public sealed class DxFeedVendorTests
             front.NewLevel2 -= onLevel2;
         }
     }
+
+    // The order that carries the snapshot-begin flag stays in the book the reconstructor publishes.
+    [Fact]
+    public void TheReconstructedSnapshotKeepsTheOrderThatBeginsIt()
+    {
+        var book = new API.DxFeedOrderBookReconstructor(com.dxfeed.api.candle.CandleSymbol.ValueOf(DxFeedFixture.Front));
+        long[] bids = null;
+        book.OnOrderbookSnapshot += (_, _, b) => bids = b.Select(o => o.Index).Order().ToArray();
+        static com.dxfeed.api.events.DxEvent Bid(string index, string price, string flags)
+            => new(DxFeedFixture.Front, new() { ["Side"] = "Buy", ["Index"] = index, ["Price"] = price, ["Size"] = "1", ["Flags"] = flags });
+        book.Push(Bid("1", "5000", "4"));
+        book.Push(Bid("2", "4999.75", "8"));
+        Assert.Equal(new long[] { 1, 2 }, bids);
+    }
 }

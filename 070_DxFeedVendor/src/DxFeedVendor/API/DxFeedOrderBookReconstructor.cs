@@ -74,6 +74,13 @@ namespace DxFeedVendor.API
                 if (order.EventFlags.HasFlag(EventFlag.SnapshotBegin))
                 {
                     this.ClearState();
+                    if (!removeEvent && !double.IsNaN(order.Price))
+                    {
+                        if (order.Side == Side.Buy)
+                            this.bidsDict[order.Index] = order;
+                        else if (order.Side == Side.Sell)
+                            this.asksDict[order.Index] = order;
+                    }
                     this.isSnapshot = true;
                     this.hasSnapshot = false;
                 }
