@@ -85,12 +85,12 @@ namespace DxFeedVendor.API
                         var response = client.Send(request, token);
                         byte[] bytes = response.Content.ReadAsByteArrayAsync(token).Result;
                         // The body is written to a ".cache" file first and replaces the main file
-                        // only if not cancelled, so a cancelled download leaves the previous file
-                        // in place. Delete does nothing when the file is absent, so a first
-                        // download also succeeds.
+                        // only on a success status and if not cancelled, so a failed or cancelled
+                        // download leaves the previous file in place. Delete does nothing when the
+                        // file is absent, so a first download also succeeds.
                         File.WriteAllBytes(chacheFilePath, bytes);
 
-                        if (!token.IsCancellationRequested)
+                        if (response.IsSuccessStatusCode && !token.IsCancellationRequested)
                         {
                             File.Delete(dxFeedPath);
                             File.Move(chacheFilePath, dxFeedPath);
