@@ -121,7 +121,7 @@ class DxFeedInstrumentsManager
 				File.WriteAllBytes(tempFilePath, content);
 				// On cancellation the old cached file is kept and the new download is left in the
 				// side file.
-				if (!token.IsCancellationRequested)
+				if (response.IsSuccessStatusCode && !token.IsCancellationRequested)
 				{
 					File.Delete(filePath);
 					File.Move(tempFilePath, filePath);
