@@ -387,7 +387,10 @@ internal class DxFeedScreenerDataRepository : IDisposable
         // resolved against availableDataPoints.
         if (availableDataPoints is not {Count: > 0})
         {
-            await GetInstrumentsAsync();
+            var serverResponse = await GetAsync<Instrumental.Response?>(isInstitutional ? INSTRUMENTS_URL_INSTITUTIONAL : INSTRUMENTS_URL_RETAIL);
+            if (serverResponse == null)
+                return null;
+            ProcessInstrumentsResponse(serverResponse);
         }
 
         var instrumentalScreenerRequest = new InstrumentalScreener.Request
