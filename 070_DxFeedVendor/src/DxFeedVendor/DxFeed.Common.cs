@@ -305,14 +305,14 @@ namespace DxFeedVendor
 						foreach (MessageSymbol msymbol in CreateSymbolMessages(instrument))
 						{
 							messageSymbols.Add(msymbol);
+							CheckSymbol(msymbol);
 						}
 					}
 					else
 					{
 						messageSymbols.Add(msymbold);
+						CheckSymbol(msymbold);
 					}
-
-					CheckSymbol(msymbold);
 				}
 			}
 
@@ -875,10 +875,10 @@ namespace DxFeedVendor
 				return;
 			}
 
-			if (!TurkishCorporateCodeCache.Cache.TryGetValue(l.Buyer, out var buyer)) // buyer could be null
+			if (l.Buyer == null || !TurkishCorporateCodeCache.Cache.TryGetValue(l.Buyer, out var buyer)) // buyer could be null
 				buyer = l.Buyer;
 
-			if (!TurkishCorporateCodeCache.Cache.TryGetValue(l.Seller, out var seller)) // seller could be null
+			if (l.Seller == null || !TurkishCorporateCodeCache.Cache.TryGetValue(l.Seller, out var seller)) // seller could be null
 				seller = l.Seller;
 
 			double round_lot_size = symbolsEquitiesRoundLotSize.GetValueOrDefault(symbolId, 1.0);

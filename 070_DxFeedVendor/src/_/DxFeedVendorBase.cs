@@ -267,14 +267,14 @@ namespace 낙
                         foreach (var symbol in this.CreateSymbols(ipf))
                         {
                             strikes.Add(symbol);
+                            this.RegisterUnderlyingSymbol(symbol);
                         }
                     }
                     else
+                    {
                         strikes.Add(messageSymbol);
-
-                    // Only a cached symbol is registered here. On a cache miss messageSymbol is
-                    // left at its default value.
-                    this.RegisterUnderlyingSymbol(messageSymbol);
+                        this.RegisterUnderlyingSymbol(messageSymbol);
+                    }
                 }
             }
 
