@@ -175,4 +175,28 @@ public sealed class DxFeedVendorTests
         book.Push(Bid("2", "4999.75", "8"));
         Assert.Equal(new long[] { 1, 2 }, bids);
     }
+
+    // A new snapshot from the feed replaces the book: orders it no longer holds are gone.
+    [Fact]
+    public void ANewOrderBookSnapshotReplacesTheOldBook()
+    {
+        const string id = "/ESM25:XCME";
+        var symbol = fixture.Connection.BusinessObjects.GetSymbol(id);
+        var doms = new System.Collections.Concurrent.ConcurrentQueue<DOMQuote>();
+        Level2Handler onLevel2 = (_, _, d) => { if (d != null) doms.Enqueue(d); };
+        symbol.NewLevel2 += onLevel2;
+        try
+        {
+            fixture.WaitFor(() => fixture.Server.SubscribersOf("Order", id) > 0, "the order-book subscription");
+            fixture.Server.PublishOrder(id, 11, "Sell", 5011, 3, 4);
+            fixture.WaitFor(() => doms.Any(d => d.Asks.Any(a => a.Id == "11")), "the first snapshot");
+            fixture.Server.PublishOrder(id, 12, "Sell", 5012, 3, 4);
+            fixture.WaitFor(() => doms.Any(d => d.Asks.Any(a => a.Id == "12")), "the second snapshot");
+            Assert.Equal(new[] { "12" }, doms.Last(d => d.Asks.Any(a => a.Id == "12")).Asks.Select(a => a.Id));
+        }
+        finally
+        {
+            symbol.NewLevel2 -= onLevel2;
+        }
+    }
 }

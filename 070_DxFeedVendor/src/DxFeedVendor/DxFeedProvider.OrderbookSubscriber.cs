@@ -91,10 +91,15 @@ namespace DxFeedVendor
         {
             lock (this)
             {
+                if (newSnapshot)
+                {
+                    askOrders.Clear();
+                    bidOrders.Clear();
+                }
                 foreach (IDxOrder lvl in buf)
                 {
-                    // In a snapshot, orders are only added or replaced. Entries missing from the
-                    // snapshot are not removed, and orders with an undefined side are ignored.
+                    // In a snapshot, orders are only added or replaced. The books are cleared before
+                    // the snapshot is applied, and orders with an undefined side are ignored.
                     if (newSnapshot)
                     {
                         if (lvl.Side == Side.Sell)
