@@ -736,19 +736,19 @@ namespace DxFeedVendor
 
         /// <summary>
         /// Rebuilds both caches from the config response, replacing any earlier contents. This
-        /// method needs a non-null response whose InstrumentCategories and Datapoints are set.
+        /// method accepts a null response, which leaves both caches empty.
         /// Later entries with the same name or signature overwrite earlier ones.
         /// </summary>
         private void Initialize(DxFeedScreenerOperandsResponce operandsResponce)
         {
             this.categoriesCache = new Dictionary<string, DxFeedScreenerInstrumentCategories>();
-            foreach (var instrumentCategory in operandsResponce.InstrumentCategories)
+            foreach (var instrumentCategory in operandsResponce?.InstrumentCategories ?? Enumerable.Empty<DxFeedScreenerInstrumentCategories>())
             {
                 this.categoriesCache[instrumentCategory.Name] = instrumentCategory;
             }
 
             this.loadedOperandsCache = new Dictionary<string, DxFeedScreenerOperand>();
-            foreach (var datapoint in operandsResponce.Datapoints)
+            foreach (var datapoint in operandsResponce?.Datapoints ?? Enumerable.Empty<DxFeedScreenerOperand>())
             {
                 // Operands are keyed by their full signature string. The allowedOperands keys must
                 // match these strings character for character to be offered.
