@@ -199,4 +199,17 @@ public sealed class DxFeedVendorTests
             symbol.NewLevel2 -= onLevel2;
         }
     }
+
+    // Search text with a reserved URL character reaches the profile service whole.
+    [Fact]
+    public void SearchTextWithAnAmpersandFindsItsInstrument()
+    {
+        var found = fixture.Connection.SearchSymbols(new SearchSymbolsRequestParameters
+        {
+            FilterName = "S&P 500 Mar",
+            ExchangeIds = new List<string>(),
+            SymbolTypes = new List<SymbolType> { SymbolType.Futures }
+        });
+        Assert.Equal(new[] { DxFeedFixture.Front }, found.Select(s => s.Id).Distinct());
+    }
 }

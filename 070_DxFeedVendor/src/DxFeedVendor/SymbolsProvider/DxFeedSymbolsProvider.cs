@@ -45,7 +45,7 @@ namespace DxFeedVendor.SymbolsProvider
         /// </summary>
         internal virtual IList<InstrumentProfile> SearchSymbols(string filterSymbolName, string[] exchangeIds, CancellationToken token)
         {
-            var builder = new DxFeedSearchRequestBuilder().AddSmartSymbolFilter(filterSymbolName);
+            var builder = new DxFeedSearchRequestBuilder().AddSmartSymbolFilter(filterSymbolName == null ? null : Uri.EscapeDataString(filterSymbolName));
             return SearchSymbols(builder, token);
         }
 
@@ -166,9 +166,9 @@ namespace DxFeedVendor.SymbolsProvider
                 if (symbol.GetSymbol().Contains(filterSymbolName, StringComparison.InvariantCultureIgnoreCase) ||
                     symbol.GetDescription().Contains(filterSymbolName, StringComparison.InvariantCultureIgnoreCase))
                 {
-                    // An empty exchange list never intersects, so the symbol-ID overload, which
-                    // passes an empty array, always finds nothing.
-                    if ( (symbol.GetAvailableExchanges().Intersect(exchangeIds)).Count() > 0)
+                    // An empty exchange list accepts every exchange, so the symbol-ID overload,
+                    // which passes an empty array, matches on symbol and description alone.
+                    if (exchangeIds.Length == 0 || (symbol.GetAvailableExchanges().Intersect(exchangeIds)).Count() > 0)
                     {
                         result.Add(symbol);
                     }
