@@ -868,10 +868,12 @@ namespace 낙
             if (!timeAndSale.IsValidTick || timeAndSale.EventFlags.HasFlag(com.dxfeed.api.data.EventFlag.RemoveEvent))
                 return;
 
-            if (!냡.냡냰.낒냾냔.TryGetValue(timeAndSale.Buyer, out string newBuyer))
+            string newBuyer = null;
+            if (timeAndSale.Buyer == null || !냡.냡냰.낒냾냔.TryGetValue(timeAndSale.Buyer, out newBuyer))
                 newBuyer = timeAndSale.Buyer;
 
-            if (!냡.냡냰.낒냾냔.TryGetValue(timeAndSale.Seller, out string newSeller))
+            string newSeller = null;
+            if (timeAndSale.Seller == null || !냡.냡냰.낒냾냔.TryGetValue(timeAndSale.Seller, out newSeller))
                 newSeller = timeAndSale.Seller;
 
             var lotSize = this.lotSizes.GetValueOrDefault(symbolId, 1.0);
