@@ -57,11 +57,18 @@ namespace 냡
 
 			if (IN_PROGRESS)
 			{
-				// A snapshot begin wipes both sides first. It is honoured only until the first
+				// A snapshot begin wipes both sides, keeping only the order that carries it. It is honoured only until the first
 				// complete snapshot or the next Initialize.
 				if (order.EventFlags.HasFlag(EventFlag.SnapshotBegin))
 				{
 					Initialize();
+					if (!order.EventFlags.HasFlag(EventFlag.RemoveEvent) && !double.IsNaN(order.Price))
+					{
+						if (order.Side == Side.Buy)
+							BID_SIDE[order.Index] = order;
+						else if (order.Side == Side.Sell)
+							ASK_SIDE[order.Index] = order;
+					}
 					SNAPSHOT_STARTED = true;
 					SNAPSHOT_RECONSTRUCTED = false;
 				}
