@@ -102,6 +102,10 @@ namespace Bitmex.Api
         /// </summary>
         public void Connect()
         {
+            this.connectEvent.Reset();
+            // The socket session keeps the local address of its last connection and would bind
+            // to it again; a reopen takes a fresh one.
+            this.webSocket.LocalEndPoint = null;
             this.webSocket.Open();
             this.connectEvent.Wait();
         }
@@ -450,13 +454,13 @@ namespace Bitmex.Api
                                     }
                                     
                                     // Both limits clear after RetryAfter seconds, even if the
-                                    // reset time is later. Cancelling the token skips the
-                                    // continuation and leaves requests blocked.
-                                    Task.Delay(TimeSpan.FromSeconds(RetryAfter.Value), token).ContinueWith(t =>
+                                    // reset time is later. The delay does not depend on the
+                                    // request's token.
+                                    Task.Delay(TimeSpan.FromSeconds(RetryAfter.Value)).ContinueWith(t =>
                                     {
                                         this.RetryAfter = null;
                                         this.rateLimitResetAfter = null;
-                                    }, token);
+                                    });
                                     
                                 }
                             }

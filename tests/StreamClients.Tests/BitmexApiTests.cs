@@ -78,6 +78,28 @@ public class BitmexApiTests
     }
 
     [Fact]
+    public void ConnectAfterDisconnect_OpensTheSocketAgain()
+    {
+        using var server = new BitmexServer(API_KEY, SECRET);
+        var client = Client(server);
+        try
+        {
+            client.Connect();
+            var socket = (WebSocket4Net.WebSocket)typeof(BitmexClient).GetField("webSocket", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!.GetValue(client);
+            client.Disconnect();
+            Assert.True(Wait.Until(() => socket.State == WebSocket4Net.WebSocketState.Closed));
+
+            client.Connect();
+            Assert.True(client.IsConnected);
+            Assert.True(client.Authorize(CancellationToken.None).Success);
+        }
+        finally
+        {
+            client.Disconnect();
+        }
+    }
+
+    [Fact]
     public void RestOrderPlacement_IsSigned()
     {
         using var server = new BitmexServer(API_KEY, SECRET);
