@@ -97,6 +97,17 @@ public class BrandingTests : IDisposable
     }
 
     [Fact]
+    public void Files_beside_plug_ins_are_not_listed()
+    {
+        Directory.CreateDirectory(Path.Combine(ResourcesFolder, "plug-ins"));
+        File.WriteAllText(Path.Combine(ResourcesFolder, "a.txt"), "other");
+        File.WriteAllText(Path.Combine(ResourcesFolder, "plug-ins", "logo.txt"), "logo");
+        WriteBranding();
+
+        Assert.Equal(new[] { "logo.txt" }, LoadThroughCore().GetResourceNames());
+    }
+
+    [Fact]
     public void Missing_elements_keep_defaults_and_a_missing_file_leaves_the_programs_own_names()
     {
         WriteBranding(new XElement(StringTable.ApplicationID(), "only-id"));

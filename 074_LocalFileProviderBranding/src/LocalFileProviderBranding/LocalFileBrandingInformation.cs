@@ -337,7 +337,7 @@ namespace LocalFileProviderBranding
 
         #region Private methods
         /// <summary>
-        /// Lists every file under Resources, including subfolders, and records its name relative to
+        /// Lists every file under Resources/plug-ins, including subfolders, and records its name relative to
         /// Resources/plug-ins.
         /// </summary>
         private void ScanResources()
@@ -345,7 +345,7 @@ namespace LocalFileProviderBranding
             try
             {
                 this.executingFolder = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
-                string resourcesFolder = Path.Combine(this.executingFolder, FOLDER_NAME_RESOURCES);
+                string resourcesFolder = Path.Combine(this.executingFolder, FOLDER_NAME_RESOURCES, FOLDER_NAME_PLUGINS);
 
                 if (Directory.Exists(resourcesFolder))
                 {
