@@ -35,7 +35,7 @@ namespace BinanceAPI.Converters
 						Free = jobject["f"]?.Value<decimal>(),
 						Locked = jobject["l"]?.Value<decimal>(),
 						WalletBalance = jobject["wb"]?.Value<double>() ?? 0,
-						CrossWalletBalance = jobject["bc"]?.Value<double>() ?? 0
+						CrossWalletBalance = jobject["cw"]?.Value<double>() ?? 0
 					};
 				}
 
