@@ -21,13 +21,15 @@ namespace BinanceAPI.Extensions
 
 				if (typeof(T) == typeof(decimal))
 				{
-					if (TryParseDecimal<T>(rawValue, out decimal decimalVal))
-						result = (T)(object)decimalVal;
+					if (!TryParseDecimal<T>(rawValue, out decimal decimalVal))
+						continue;
+					result = (T)(object)decimalVal;
 				}
 				else if (typeof(T) == typeof(decimal?))
 				{
-					if (TryParseDecimal<T>(rawValue, out decimal decimalVal))
-						result = (T)(object)decimalVal;
+					if (!TryParseDecimal<T>(rawValue, out decimal decimalVal))
+						continue;
+					result = (T)(object)decimalVal;
 				}
 				else if (typeof(T) == typeof(string))
 				{
