@@ -16,10 +16,10 @@ public sealed class RunStrategyCustomHotkeyInformation : ScriptInfoCustomHotkeyI
     /// <inheritdoc  cref="ScriptInfoCustomHotkeyInformation{TScriptInfo}.GetScriptInfoByStringId"/>
     protected override StrategyInfo GetScriptInfoByStringId(string scriptKey)
     {
-        // The match is on a substring of the key's string form, and the first hit in All order
+        // The match is on the whole of the key's string form, and the first hit in All order
         // wins. Returns null when nothing matches, in which case FromXElement leaves ScriptInfo
         // unchanged.
-        var strategyInformation = Core.Instance.Strategies.All.FirstOrDefault(a => a.Key.ToString().Contains(scriptKey));
+        var strategyInformation = Core.Instance.Strategies.All.FirstOrDefault(a => a.Key.ToString() == scriptKey);
         return strategyInformation;
     }
 }
