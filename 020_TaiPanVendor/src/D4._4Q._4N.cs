@@ -184,8 +184,8 @@ partial class TaiPanSymbolItem
 	}
 
 	/// <summary>
-	/// Change is measured against Close and divided by the last price, e.g. last 105 and close 100
-	/// give change 5 and percent 5*100/105 ≈ 4.76. A null Close leaves the previous values in
+	/// Change is measured against Close and divided by Close, e.g. last 105 and close 100
+	/// give change 5 and percent 5*100/100 = 5. A null Close leaves the previous values in
 	/// place.
 	/// </summary>
 	public void UpdateChange()
@@ -197,7 +197,7 @@ partial class TaiPanSymbolItem
 			if (close.HasValue)
 			{
 				this.DayBarItem.Change = this.LastItem.Price - this.DayBarItem.Close;
-				this.DayBarItem.ChangePercent = this.DayBarItem.Change * 100 / this.LastItem.Price;
+				this.DayBarItem.ChangePercent = this.DayBarItem.Change * 100 / close.Value;
 			}
 		}
 	}

@@ -133,6 +133,29 @@ public class TaiPanVendorTests : IClassFixture<RtdServerFixture>
         }
     }
 
+    [Fact]
+    public void SubscribedSymbolsDayBar_ChangePercentIsOfThePreviousClose()
+    {
+        var connection = CreateConnection(RtdServerFixture.Password);
+        Assert.True(connection.Connect().Success);
+        try
+        {
+            var symbol = connection.BusinessObjects.GetSymbol(RtdServerFixture.Sap.ToString());
+            var dayBars = new BlockingCollection<DayBar>();
+            DayBarHandler onDayBar = (s, d) => dayBars.Add(d);
+            symbol.NewDayBar += onDayBar;
+            var dayBar = Next(dayBars, d => !double.IsNaN(d.ChangePercentage));
+            symbol.NewDayBar -= onDayBar;
+
+            // the previous close is 119
+            Assert.Equal(dayBar.Change * 100 / 119, dayBar.ChangePercentage, 9);
+        }
+        finally
+        {
+            connection.Disconnect();
+        }
+    }
+
     private static T Next<T>(BlockingCollection<T> items, Func<T, bool> match)
     {
         while (items.TryTake(out var item, Wait))
