@@ -83,10 +83,14 @@ namespace 냂
                 var parsed = false;
                 foreach (var msg in span.EnumerateLines())
                 {
-                    // The out values are overwritten line by line, so only the last line's
-                    // metadata and message are returned, while the result is true if any line
-                    // parsed.
-                    parsed |= ParseLine(msg, out streamMetadata, out message);
+                    // Only a line that parsed sets the out values, so the metadata and message
+                    // returned always belong together, and the result is true if any line parsed.
+                    if (ParseLine(msg, out var lineMetadata, out var lineMessage))
+                    {
+                        streamMetadata = lineMetadata;
+                        message = lineMessage;
+                        parsed = true;
+                    }
                 }
                 return parsed;
             }
