@@ -104,7 +104,7 @@ namespace IQFeedVendor
             }
             else if(arg[0] != IQConstants.InputMessage.RepeatLast)
             {
-                if(arg[0] == IQConstants.QuoteMessageType.Quote)
+                if(arg[0] == IQConstants.InputMessage.SymbolNotFound)
                 {
                     processorRequest = new SymbolNotFoundInfo(arg);
                 }
