@@ -386,9 +386,13 @@ namespace CorrelationMatrixPanel
             }
         }
 
-        private void RemoveButtonViewController_Click(object sender, EventArgs e)
+        private void RemoveButtonViewController_Click(object sender, EventArgs e) => this.ClearAll(null);
+
+        // The clear asks for confirmation; a replacing list is added only after the user agrees
+        // and the old symbols have been cleared.
+        private void ClearAll(SymbolList replacement)
         {
-            Application.Instance.Notifications.ShowConfirmation(loc._("Are you sure you want to clear all?"), result =>
+            Application.Instance.Notifications.ShowConfirmation(loc._("Are you sure you want to clear all?"), async result =>
             {
                 if (result == MessageBoxResult.Yes)
                 {
@@ -399,6 +403,8 @@ namespace CorrelationMatrixPanel
                     this.correlationPlugin.Matrix.Clear();
                     this.correlationPlugin.Loader.Clear();
                     this.ShowNoDataView();
+                    if (replacement != null)
+                        await this.AddSymbols(replacement.Symbols.ToArray());
                 }
             });
         }
@@ -547,7 +553,12 @@ namespace CorrelationMatrixPanel
             this.StopUpdatingData();
             this.correlationPlugin.Matrix.StopCompute();
 
-            // Unlike the other dropdowns, this handler does not check SelectedItem for null.
+            // Like the other dropdowns, this handler returns when no item is selected.
+            if ((viewController as DropDownViewController).SelectedItem == null)
+            {
+                return;
+            }
+
             var algorithm = (AlgorithmType)((viewController as DropDownViewController).SelectedItem.Value);
             this.correlationPlugin.SetAlgorithm(algorithm);
 
@@ -651,13 +662,9 @@ namespace CorrelationMatrixPanel
             this.symbolListContextMenuManager.ShowContextMenu(this.sessionStoredSymbols.ToList());
         }
 
-        private async void SymbolListContextMenuManager_OnReplaceToWatchlistClick(SymbolList symbolList)
+        private void SymbolListContextMenuManager_OnReplaceToWatchlistClick(SymbolList symbolList)
         {
-            // The clear asks for confirmation and only clears after the user answers, but the new
-            // list is added right away. Depending on the answer and its timing, the new symbols
-            // may be added on top of the old ones.
-            this.RemoveButtonViewController_Click(null, EventArgs.Empty);
-            await this.AddSymbols(symbolList.Symbols.ToArray());
+            this.ClearAll(symbolList);
         }
 
         private async void SymbolListContextMenuManager_OnAppendToWatchlistClick(SymbolList symbolList)
