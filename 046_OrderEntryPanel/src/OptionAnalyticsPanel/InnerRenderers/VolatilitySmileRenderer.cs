@@ -227,11 +227,11 @@ namespace OptionAnalyticsPanel.InnerRenderers
                     for (int i = 0; i < items.Count; i++)
                     {
                         var item = items[i];
-                        // Put mode skips puts and Call mode skips calls here; any other mode keeps
+                        // Put mode skips calls and Call mode skips puts here; any other mode keeps
                         // both types.
-                        if (PutCallMode != OptionAnalyticsPutCallMode.Put || item.Symbol.OptionType != OptionType.Put)
+                        if (PutCallMode != OptionAnalyticsPutCallMode.Put || item.Symbol.OptionType != OptionType.Call)
                         {
-                            if (PutCallMode != OptionAnalyticsPutCallMode.Call || item.Symbol.OptionType != OptionType.Call)
+                            if (PutCallMode != OptionAnalyticsPutCallMode.Call || item.Symbol.OptionType != OptionType.Put)
                             {
                                 // In the default mode, puts struck below ATM and calls struck
                                 // above it are dropped. With NaN as ATM both comparisons are
