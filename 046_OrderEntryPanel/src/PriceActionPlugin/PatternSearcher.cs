@@ -94,13 +94,12 @@ namespace PriceActionPlugin
                         pattern.OnProgressChanged += UpdateProgress;
                         var task = await pattern.CalculateProbability(instrument, cancellationTokenSource.Token);
                         OnNewPattern(this, task);
+                        currentProgress += 100;
                         // Checked after the result is published, so the pattern that was running
                         // when Stop was called still reports its result.
                         cancellationTokenSource.Token.ThrowIfCancellationRequested();
                     }
-                    // Only 100 is added per instrument whatever the pattern count, while the
-                    // maximum counts 100 per pattern.
-                    currentProgress += 100;
+                    // 100 is added per finished pattern, matching the maximum of 100 per pattern.
                 }
             }
             catch (OperationCanceledException _) //When operation canceled by user:
@@ -112,7 +111,7 @@ namespace PriceActionPlugin
             }
             catch (Exception ex)
             {
-
+                Core.Instance.Loggers.Log(ex);
             }
             finally //When pattern search finished
             {
@@ -145,7 +144,7 @@ namespace PriceActionPlugin
         void UpdateProgress(int progress)
         {
             currentInstrumentProgress = progress;
-            // Shown value is the finished instruments plus the running pattern's percent.
+            // Shown value is the finished pattern runs plus the running pattern's percent.
             progressViewController.CurrentValue = currentProgress + currentInstrumentProgress;
         }
     }
