@@ -204,9 +204,9 @@ namespace SymbolListRenamePlugin
             if (Type == SaveType.SaveAsNew)
             {
                 templateName.Name = newNameController.Text;
-                if (withShortName)
+                // Skipped when PARAMETER2 supplied no short-name object, as in ValidateName.
+                if (withShortName && templateShortName != null)
                 {
-                    // Throws when a short name is requested but PARAMETER2 supplied no object.
                     templateShortName.Name = newShortNameController.Text;
                 }
             }
@@ -257,7 +257,7 @@ namespace SymbolListRenamePlugin
                     
                 newNameController.SetError(error);
                 newNameController.Tooltip = error;
-                if (withShortName)
+                if (withShortName && templateShortName != null)
                 {
                     // Reset so the full-name error is not shown again on the short-name box.
                     error = string.Empty;
