@@ -61,7 +61,7 @@ namespace BellaVio.특성
         {
             설정 = 목록;
             킹 = new 정리기(this);
-            요구 = new Dictionary<string, 구독정보>();
+            요구 = new ConcurrentDictionary<string, 구독정보>();
             responseWaiters = new ConcurrentDictionary<long, 응답대기자>();
             Json = new JsonSerializer { NullValueHandling = NullValueHandling.Ignore };
         }
@@ -296,10 +296,10 @@ namespace BellaVio.특성
                 // subscription is gone.
                 requestQuotes = 키 != ValratecSubscriptionType.Quote && !선언.HasMainSubscription;
                 if (!선언.구독중(키)) 킹.제거(수행, 키);
-                // With no main subscription left, the handlers are detached and the entry is
-                // disposed and removed. Later updates for this symbol are then skipped by the
-                // lookups in 처리.
-                if (!선언.HasMainSubscription)
+                // With no main subscription left, and after any automatic Quote is released, the
+                // handlers are detached and the entry is disposed and removed. Later updates for
+                // this symbol are then skipped by the lookups in 처리.
+                if (!선언.HasMainSubscription && (autoQuoteCall || !requestQuotes))
                 {
                     선언.DepthEvent -= DepthEvent;
                     선언.DepthSnapshotEvent -= DepthSnapshotEvent;
