@@ -656,7 +656,7 @@ namespace SelmeRenVendor {
 
                 foreach (var symbolInfo in lookup) {
                     if (filterByType) {
-                        var symbolType = GetSymbolType(symbolInfo.SymbolType);
+                        var symbolType = GetSymbolType(symbolInfo.SymbolType.ToLowerInvariant());
                         if (!symbolTypes.Contains(symbolType)) {
                             continue;
                         }
