@@ -729,7 +729,6 @@ Friend Class Account
             If oTopic.TryGetTopicUpdate(Me, oUpdate) Then
                 'We have an update
                 updatelist.Item(oUpdate.TopicID) = oUpdate
-                Exit For
             End If
         Next
         '
@@ -753,9 +752,12 @@ Friend Class Account
             '
             If Not moPositionList.TryGetValue(oMsgUpdate.MarketID, oPosition) Then
                 oPosition = New Position(moRTDServer, Me)
-                moPositionList(oMsgUpdate.MarketID) = oPosition
-                ' Position events are passed up through OnTopicUpdate.
-                AddHandler oPosition.TopicUpdate, AddressOf OnTopicUpdate
+                If moPositionList.TryAdd(oMsgUpdate.MarketID, oPosition) Then
+                    ' Position events are passed up through OnTopicUpdate.
+                    AddHandler oPosition.TopicUpdate, AddressOf OnTopicUpdate
+                Else
+                    oPosition = moPositionList(oMsgUpdate.MarketID)
+                End If
             End If
             '
             oPosition.ProcessPositionUpdate(oMsgUpdate)
@@ -806,10 +808,13 @@ Friend Class Account
             '
             If Not moPositionList.TryGetValue(oTopic.MarketID, oPosition) Then
                 oPosition = New Position(moRTDServer, Me)
-                moPositionList(oTopic.MarketID) = oPosition
-                ' The handler is attached only when the Position is created, so each Position
-                ' forwards its events exactly once.
-                AddHandler oPosition.TopicUpdate, AddressOf OnTopicUpdate
+                If moPositionList.TryAdd(oTopic.MarketID, oPosition) Then
+                    ' The handler is attached only when the Position is created, so each Position
+                    ' forwards its events exactly once.
+                    AddHandler oPosition.TopicUpdate, AddressOf OnTopicUpdate
+                Else
+                    oPosition = moPositionList(oTopic.MarketID)
+                End If
             End If
             '
             If oPosition IsNot Nothing Then
