@@ -615,10 +615,16 @@ Friend Class Market
     Private meDepthBuffer As DepthBuffer = DepthBuffer.NoDepth
     Private meDepthLevels As DepthLevels = DepthLevels.OneLevel
     ''' <summary>
+    ''' False until a subscription is sent, and again once the market is removed at the server.
+    ''' NoDepth is the same value as Trades, so the values above cannot tell that nothing is
+    ''' subscribed.
+    ''' </summary>
+    Private mblnSubscriptionSent As Boolean = False
+    ''' <summary>
     ''' The combined subscription is TenLevel if any topic wants ten levels, otherwise OneLevel.
     ''' The buffer is that of the last topic, in enumeration order, whose buffer is not NoDepth.
-    ''' A message goes out only when either value differs from what was last sent, or when
-    ''' forced.
+    ''' A message goes out only when either value differs from what was last sent, when none was
+    ''' sent since the market was created or removed, or when forced.
     ''' </summary>
     Private Sub UpdateSubscription(Optional force As Boolean = False)
         Dim ou As DepthLevels = DepthLevels.OneLevel
@@ -631,8 +637,9 @@ Friend Class Market
                 ob = topic.DepthBuffer
             End If
         Next
-        If force OrElse _
+        If force OrElse Not mblnSubscriptionSent OrElse _
                 meDepthBuffer <> ob OrElse meDepthLevels <> ou Then
+            mblnSubscriptionSent = True
             meDepthBuffer = ob
             meDepthLevels = ou
             moRTDServer.SendMessage(New Messages.MsgRTDMarketDepthSubscribe(ExchangeID, ContractID, MarketID, meDepthBuffer, meDepthLevels))
@@ -646,11 +653,12 @@ Friend Class Market
         If moTopicList.TryGetValue(topicid, oTopic) Then
             moTopicList.Remove(topicid)
             ' When the last topic goes, the market is removed at the server instead of being
-            ' resubscribed. meDepthBuffer and meDepthLevels keep their last sent values.
+            ' resubscribed, and the next topic added subscribes it again.
             If moTopicList.Count > 0 Then
                 UpdateSubscription()
             Else
                 moRTDServer.SendMessage(New Messages.MsgRTDMarketRemove(ExchangeID, ContractID, MarketID))
+                mblnSubscriptionSent = False
             End If
             result = True
         End If

@@ -220,6 +220,13 @@ Namespace T4Server
             End SyncLock
         End Sub
 
+        ''' <summary>How many RTD feed sessions the market's depth goes to.</summary>
+        Public Function RtdSubscriberCount(psMarketID As String) As Integer
+            SyncLock SyncRoot
+                Return moMarkets(psMarketID).RtdSubscribers.Count
+            End SyncLock
+        End Function
+
         ''' <summary>A trade of the market between other traders: kept for chart data and sent to its subscribers.</summary>
         Public Sub AddTrade(psMarketID As String, pdtTime As Date, pdecPrice As Decimal, piVolume As Integer, penAtBidOrOffer As BidOffer)
             SyncLock SyncRoot
@@ -274,6 +281,12 @@ Namespace T4Server
                 loMarket.RtdSubscribers.Add(poSession)
                 Send(poSession, BuildRtdDepth(loMarket))
             End If
+        End Sub
+
+        ''' <summary>The spreadsheet's last cell of the market is gone: its depth is no longer sent.</summary>
+        Private Sub ProcessRtdMarketRemove(poSession As Session, poRequest As MsgRTDMarketRemove)
+            Dim loMarket As MarketInfo = Nothing
+            If moMarkets.TryGetValue(poRequest.MarketID, loMarket) Then loMarket.RtdSubscribers.Remove(poSession)
         End Sub
 
         Private Function BuildRtdDepth(poMarket As MarketInfo) As MsgRTDMarketDepth
@@ -364,6 +377,9 @@ Namespace T4Server
                 End If
                 moSessions.Add(loSession)
             End SyncLock
+            ' 017's RTD server (Timer 500) drops a link that brings nothing for two of its one-second beats, so the feed
+            ' answers its heartbeats at once.
+            If poServer Is moRtdListener Then loSession.Connection.RespondToHeartbeats = True
             loSession.Connection.ReadyForMessages = True
         End Sub
 
@@ -399,6 +415,8 @@ Namespace T4Server
                         ProcessRtdDetailsRequest(poSession, CType(poMessage, MsgRTDMarketDetailsRequest))
                     ElseIf TypeOf poMessage Is MsgRTDMarketDepthSubscribe Then
                         ProcessRtdDepthSubscribe(poSession, CType(poMessage, MsgRTDMarketDepthSubscribe))
+                    ElseIf TypeOf poMessage Is MsgRTDMarketRemove Then
+                        ProcessRtdMarketRemove(poSession, CType(poMessage, MsgRTDMarketRemove))
                     ElseIf poSession.User Is Nothing Then
                         ' Nothing but a login is answered before one succeeded.
                     ElseIf TypeOf poMessage Is MsgUserSettings Then
