@@ -37,7 +37,7 @@ Friend Class MarketDepthList
            ' Linear scan in which the first line with an equal price wins. Nothing is returned
            ' when no price matches.
            For Each DepthLine In moList
-               If DepthLine.Price.Equals(poPrice) Then
+               If DepthLine IsNot Nothing AndAlso DepthLine.Price.Equals(poPrice) Then
                    GetByPrice = New PriceVolume(moMarket, DepthLine.Price, DepthLine.Volume, DepthLine.NumOfOrders, DepthLine.ImpliedPriceType)
                    Exit Function
                End If
