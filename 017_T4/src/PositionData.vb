@@ -800,6 +800,7 @@ Friend Class AccountData
             For Each oAccount As Account In moAccounts.Values
                 oAccount.RemoveTopic(topicid)
             Next
+            blnResult = True
         End If
 
         Return blnResult
@@ -892,7 +893,7 @@ Friend Class AccountData
         Return blnResult
     End Function
     Public Function TryRemoveTopic(ByVal topicid As Integer) As Boolean
-        RemoveTopic(topicid)
+        Return RemoveTopic(topicid)
     End Function
     ''' <summary>
     ''' The original sender is passed through, so listeners receive the account's sender rather
