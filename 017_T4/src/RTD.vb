@@ -76,7 +76,7 @@ Public Class RTD
     Private Sub AddTraceListener()
         ' Resolves the .config file next to this assembly, not the one belonging to the host
         ' process.
-        Dim lsAssemblyPath As String = System.Configuration.ConfigurationManager.OpenExeConfiguration(New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).AbsolutePath).FilePath
+        Dim lsAssemblyPath As String = System.Configuration.ConfigurationManager.OpenExeConfiguration(New System.Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath).FilePath
         Dim loXmlDoc As New System.Xml.XmlDocument()
         loXmlDoc.Load(lsAssemblyPath)
         Dim loMethodNodes As System.Xml.XmlNodeList = loXmlDoc.SelectNodes("descendant-or-self::system.diagnostics/trace/listeners/add")
@@ -273,14 +273,25 @@ Public Class RTD
     Private Function TryProcessNotification(ByVal poMessage As Message, ByRef data As UpdateData) As Boolean
         Dim lbSuccess As Boolean = False
         Dim loNotification As MsgRTDNotification = TryCast(poMessage, MsgRTDNotification)
+        Dim loPlainNotification As Messages.MsgNotification = TryCast(poMessage, Messages.MsgNotification)
         Dim loTopic As Topic = Nothing
-        If loNotification IsNot Nothing Then
-            If moTopicsByKey.TryGetValue("Notifications", loTopic) Then
-                data = New UpdateData(loTopic.TopicID, loNotification.Text)
-                lbSuccess = True
+        If loNotification IsNot Nothing OrElse loPlainNotification IsNot Nothing Then
+            Dim lsText As String
+            If loNotification IsNot Nothing Then
+                lsText = loNotification.Text
+            Else
+                lsText = loPlainNotification.Text
             End If
+            SyncLock moTopicsByKey
+                If moTopicsByKey.TryGetValue("Notifications", loTopic) Then
+                    data = New UpdateData(loTopic.TopicID, lsText)
+                    lbSuccess = True
+                End If
+            End SyncLock
         End If
-        Tracing.InfoTrace(String.Format("Host::TryProcessNotification Important: {0} Notification: {1}", loNotification.Important, loNotification.Text), "T4RTDServer")
+        If loNotification IsNot Nothing Then
+            Tracing.InfoTrace(String.Format("Host::TryProcessNotification Important: {0} Notification: {1}", loNotification.Important, loNotification.Text), "T4RTDServer")
+        End If
         Return lbSuccess
 
     End Function
@@ -297,11 +308,13 @@ Public Class RTD
         If loConnect IsNot Nothing Then
             ' An update is produced only when a general topic whose UniqueID equals the
             ' message Name is registered. ConnectionVerified below is raised either way.
-            If moTopicsByKey.TryGetValue(loConnect.Name, loTopic) Then
-                lsText = loConnect.ConnectionDetail
-                data = New UpdateData(loTopic.TopicID, lsText)
-                lbSuccess = True
-            End If
+            SyncLock moTopicsByKey
+                If moTopicsByKey.TryGetValue(loConnect.Name, loTopic) Then
+                    lsText = loConnect.ConnectionDetail
+                    data = New UpdateData(loTopic.TopicID, lsText)
+                    lbSuccess = True
+                End If
+            End SyncLock
             If loConnect.Verified Then
                 RaiseEvent ConnectionVerified()
             End If
@@ -333,6 +346,7 @@ Public Class RTD
 
         ' The connection and receive queue are created only once and reused if Excel starts
         ' the server again. The Excel callback is replaced on each start.
+        moRTDUpdate = CallbackObject
         If moConnection Is Nothing Then
             moConnection = New RTDConnection()
         End If
@@ -343,7 +357,6 @@ Public Class RTD
             moReceiveQueue = New EventQueueLockFreeThread("T4RTDServerReceive", AddressOf OnReceiveQueue)
         End If
 
-        moRTDUpdate = CallbackObject
         Return 1 ' success
     End Function
 
@@ -394,8 +407,10 @@ Public Class RTD
                 Return True
             ElseIf TopicGeneral.TryCreateTopic(topicid, strings, loTopic) Then
                 If loTopic IsNot Nothing Then
-                    moTopicsByKey(loTopic.UniqueID) = loTopic
-                    moTopicsByID(loTopic.TopicID) = loTopic
+                    SyncLock moTopicsByKey
+                        moTopicsByKey(loTopic.UniqueID) = loTopic
+                        moTopicsByID(loTopic.TopicID) = loTopic
+                    End SyncLock
                 End If
                 topic = loTopic
                 lbSuccess = True
@@ -434,15 +449,26 @@ Public Class RTD
             Return True
         Else
             Dim loTopic As Topic = Nothing
-            If moTopicsByID.TryGetValue(topicid, loTopic) Then
-                ' Both maps are updated together so a key lookup never returns a topic that
-                ' has already been removed by ID.
-                moTopicsByKey.Remove(loTopic.UniqueID)
-                moTopicsByID.Remove(topicid)
-                lbSuccess = True
-            End If
+            SyncLock moTopicsByKey
+                If moTopicsByID.TryGetValue(topicid, loTopic) Then
+                    ' Both maps are updated together so a key lookup never returns a topic that
+                    ' has already been removed by ID.
+                    moTopicsByKey.Remove(loTopic.UniqueID)
+                    moTopicsByID.Remove(topicid)
+                    lbSuccess = True
+                End If
+            End SyncLock
         End If
         Return lbSuccess
+    End Function
+
+    ''' <summary>
+    ''' Looks a general topic up under the same lock as the writers, for the connection event threads.
+    ''' </summary>
+    Private Function HasTopic(ByVal key As String) As Boolean
+        SyncLock moTopicsByKey
+            Return moTopicsByKey.ContainsKey(key)
+        End SyncLock
     End Function
 
     Public Function SendMessage(ByVal message As Message) As Boolean
@@ -542,7 +568,7 @@ Public Class RTD
         ' The cache is updated unconditionally. The message is queued only if a cell
         ' subscribes to it and the receive queue exists. Otherwise the cached value is served
         ' when the topic is next requested.
-        If moTopicsByKey.ContainsKey("ToT4") = True AndAlso moReceiveQueue IsNot Nothing Then
+        If HasTopic("ToT4") AndAlso moReceiveQueue IsNot Nothing Then
             Tracing.InfoTrace("RTDServer::moConnection_ConnectionFailed: Enqueue ConnectionFailed")
             moReceiveQueue.Enqueue(mmsgLastToT4)
         End If
@@ -551,7 +577,7 @@ Public Class RTD
                                                         False, _
                                                         "T4 Connection to Server Unknown", _
                                                         "")
-        If moTopicsByKey.ContainsKey("T4ToServer") = True AndAlso moReceiveQueue IsNot Nothing Then
+        If HasTopic("T4ToServer") AndAlso moReceiveQueue IsNot Nothing Then
             Tracing.InfoTrace("RTDServer::moConnection_ConnectionFailed: Enqueue ConnectionFailed")
             moReceiveQueue.Enqueue(mmsgLastT4ToServer)
         End If
@@ -574,7 +600,7 @@ Public Class RTD
         mmsgLastToT4 = New MsgRTDConnection("ToT4")
         ' Only ToT4 changes on connect. T4ToServer keeps its last cached state.
         mmsgLastToT4.ConnectionDetail = "RTD Connected to T4 " & moConnection.LastServerType.ToString & " - " & "Verifying Security Token..."
-        If moTopicsByKey.ContainsKey("ToT4") = True AndAlso moReceiveQueue IsNot Nothing Then
+        If HasTopic("ToT4") AndAlso moReceiveQueue IsNot Nothing Then
             Tracing.InfoTrace("RTDServer::moConnection_Connected: Enqueue Connected")
             moReceiveQueue.Enqueue(mmsgLastToT4)
         End If
@@ -587,13 +613,13 @@ Public Class RTD
                                                         False, _
                                                         "RTD Connection to T4 " & moConnection.LastServerType.ToString & " - " & " Failed  " & psReason, _
                                                         "")
-        If moTopicsByKey.ContainsKey("ToT4") = True AndAlso moReceiveQueue IsNot Nothing Then
+        If HasTopic("ToT4") AndAlso moReceiveQueue IsNot Nothing Then
             Tracing.InfoTrace("RTDServer::moConnection_ConnectionFailed: Enqueue ConnectionFailed")
             moReceiveQueue.Enqueue(mmsgLastToT4)
         End If
         'Reset T4ToServer connection details.
         mmsgLastT4ToServer = New MsgRTDConnection("T4ToServer")
-        If moTopicsByKey.ContainsKey("T4ToServer") = True Then
+        If HasTopic("T4ToServer") Then
             If moReceiveQueue IsNot Nothing Then
                 Tracing.InfoTrace("RTDServer::moConnection_ConnectionFailed: Enqueue ConnectionFailed")
                 moReceiveQueue.Enqueue(mmsgLastT4ToServer)
