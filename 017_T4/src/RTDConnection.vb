@@ -70,7 +70,7 @@ Friend Class RTDConnection
     End Property
     ''' <summary>
     ''' Always tears down the current connection first, so at most one connection is live. Each call
-    ''' moves the rotation twice: once to pick the port dialled and once after dialling.
+    ''' dials the port of LastServerType and then moves the rotation once.
     ''' </summary>
     Private Sub SetupConnection(Optional ByVal resetport As Boolean = False)
         If mbIsDisposed Then
@@ -89,15 +89,14 @@ Friend Class RTDConnection
         oConfig.Add("Type", "SocketConnection")
         Select Case meLastServerType
             Case APIServerType.primary
-                meLastServerType = APIServerType.failover1
-                mstrLastPort = String.Format(":111{0:00}", CInt(APIServerType.failover1))
+                mstrLastPort = String.Format(":111{0:00}", CInt(APIServerType.primary))
             Case APIServerType.failover1
-                meLastServerType = APIServerType.failover2
-                mstrLastPort = String.Format(":111{0:00}", CInt(APIServerType.failover2))
+                mstrLastPort = String.Format(":111{0:00}", CInt(APIServerType.failover1))
             Case APIServerType.failover2
-                meLastServerType = APIServerType.rtd
+                mstrLastPort = String.Format(":111{0:00}", CInt(APIServerType.failover2))
+            Case APIServerType.rtd
                 mstrLastPort = String.Format(":111{0:00}", CInt(APIServerType.rtd))
-            ' Any other type, including rtd, wraps back to primary.
+            ' Any other type wraps back to primary.
             Case Else
                 meLastServerType = APIServerType.primary
                 mstrLastPort = String.Format(":111{0:00}", CInt(APIServerType.primary))
