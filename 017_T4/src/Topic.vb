@@ -44,7 +44,7 @@ Friend MustInherit Class Topic
     End Property
     Public Overrides Function ToString() As String
         ' Array.ToString gives the type name, such as "System.Object[]", not the elements.
-        Return "Topic TopicID=" & TopicID.ToString & " Strings=" & Strings.ToString
+        Return "Topic TopicID=" & TopicID.ToString & " Strings=" & If(Strings Is Nothing, "Nothing", Strings.ToString)
     End Function
 
 End Class
