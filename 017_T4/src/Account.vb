@@ -786,10 +786,11 @@ Friend Class Account
                 UpdateSubscription()
             End If
 
-            ' Until account details have been processed, the placeholder text replaces any field
-            ' value, even when TryGetTopicUpdate returned one. This keeps a topic from showing
-            ' figures read before the account was known.
-            If oTopic.TryGetTopicUpdate(Me, update) AndAlso ProcessedDetails Then
+            ' Until account details have been processed, the placeholder text is shown and the
+            ' topic is not read. This keeps a topic from showing figures read before the account
+            ' was known, and its last value unset, so the first details send its value even when
+            ' that equals the figure held now.
+            If ProcessedDetails AndAlso oTopic.TryGetTopicUpdate(Me, update) Then
             Else
                 update = New UpdateData(oTopic.TopicID, String.Format("Awaiting Account Data: Account ({0}) Field ({1})", oTopic.AccountNumber, oTopic.Field))
             End If

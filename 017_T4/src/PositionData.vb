@@ -54,8 +54,9 @@ Friend Class Position
 
             ' The topic stays stored even when no value is ready. The first processed position
             ' update replaces this placeholder through TopicUpdate. Until then, the cell shows
-            ' the awaiting text.
-            If oTopic.TryGetTopicUpdate(Me, update) = False OrElse ProcessedDetails = False Then
+            ' the awaiting text, and the topic is not read, so that update sends its value even
+            ' when it equals the figure held now.
+            If ProcessedDetails = False OrElse oTopic.TryGetTopicUpdate(Me, update) = False Then
                 update = New UpdateData(oTopic.TopicID, String.Format("Awaiting Position Data: Account ({0}) Market {1}) Field ({2})", _
                                                                       oTopic.AccountNumber, _
                                                                       oTopic.MarketID, _

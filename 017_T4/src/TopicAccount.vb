@@ -107,7 +107,7 @@ Friend Class TopicAccount : Inherits Topic
 	Private Function TryCreateUpdateData(topicid As Integer, value As Integer, ByRef updatedata As UpdateData) As Boolean
 		updatedata = Nothing
 		Dim result As Boolean = False
-		If mdecLastValue.HasValue = False OrElse mdecLastValue.Equals(value) = False Then
+		If mdecLastValue.HasValue = False OrElse mdecLastValue.Value.Equals(CDec(value)) = False Then
 			mdecLastValue = value
 			updatedata = New UpdateData(topicid, value)
 			result = True

@@ -180,17 +180,11 @@ Friend Class TopicPosition
         Dim bOK As Boolean = False
         ' The Integer is widened to Decimal to share the last-value slot with the other
         ' numeric overloads.
-        If Not mdecLastValue.HasValue OrElse Not mdecLastValue.Equals(value) Then
+        If Not mdecLastValue.HasValue OrElse Not mdecLastValue.Value.Equals(CDec(value)) Then
             mdecLastValue = value
 
             updatedata = New UpdateData(topicid, value)
             bOK = True
-        Else
-            If mstrLastValue = "" Then
-                mstrLastValue = "--"
-                updatedata = New UpdateData(topicid, mstrLastValue)
-                bOK = True
-            End If
         End If
         Return bOK
     End Function
