@@ -27,8 +27,8 @@ Friend Class TopicAccount : Inherits Topic
 #Region " Initializer "
 	''' <summary>
 	''' The first string must be "Account". Only the three-part form (category, number, field) sets
-	''' Subscribe, and both parts must be non-blank. With any other count the number and field stay
-	''' empty, and Init still returns True.
+	''' Subscribe and is accepted, and both parts must be non-blank. With any other count the number
+	''' and field stay empty, and Init returns False.
 	''' </summary>
 	Protected Friend Overrides Function Init(strings As Array) As Boolean
 		Dim success As Boolean = False
@@ -38,7 +38,7 @@ Friend Class TopicAccount : Inherits Topic
 			Dim strnumber As String = ""
 			Dim strfield As String = ""
 			If strcategory = "Account" Then
-				Dim ValidSubscribe As Boolean = True
+				Dim ValidSubscribe As Boolean = strings.Length = 3
 				If strings.Length = 3 Then
 					' Reads the copy kept by SetStrings. The count check above uses the argument.
 					strnumber = Me.Strings.GetValue(1).ToString()

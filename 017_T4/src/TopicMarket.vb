@@ -53,7 +53,7 @@ Friend Class TopicMarket
                 Dim strPriceVolume As String = ""
                 Dim iLevel As Integer = 0
 
-                Dim bValid As Boolean = True
+                Dim bValid As Boolean = strings.Length >= 5
 
                 If strings.Length >= 5 Then
                     strExchangeID = Me.Strings.GetValue(1).ToString
