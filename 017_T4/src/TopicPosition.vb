@@ -66,6 +66,8 @@ Friend Class TopicPosition
                         String.IsNullOrWhiteSpace(strField) Then
                         bValidTopic = False
                     End If
+                Else
+                    bValidTopic = False
                 End If
                 ' The ID is built before validation, so UniqueID is set even when Init returns
                 ' False. The seventh (price-volume) part is left out, so topics that differ
