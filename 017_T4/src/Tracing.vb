@@ -16,7 +16,7 @@ Friend Class Tracing
     Private Sub New()
         ' CodeBase is this assembly's own file, so the settings come from its own .config file,
         ' not the host process's.
-        Dim configFile As String = ConfigurationManager.OpenExeConfiguration(New Uri(Assembly.GetExecutingAssembly().CodeBase).AbsolutePath).FilePath
+        Dim configFile As String = ConfigurationManager.OpenExeConfiguration(New Uri(Assembly.GetExecutingAssembly().CodeBase).LocalPath).FilePath
         Dim exeConfig As New XmlDocument
         exeConfig.Load(configFile)
         ' descendant-or-self matches the section at any depth of the document.
