@@ -71,11 +71,12 @@ Public Class MsgAccountBalance
       PrevImportedNetLiq = oReader.ReadDecimal()
       PrevImportedNetLiqDate = New Date(oReader.ReadInt64())
     End If
-    BalanceDetails = oReader.ReadString()
-    IsBalance = ReadBoolean(oReader)
-    ImportedIntradayFees = oReader.ReadDecimal()
-    ImportedIntradayCommissions = oReader.ReadDecimal()
-    ImportedIntradayCashAdjustments = oReader.ReadDecimal()
+    ' Fields added after version 2 are read only when the data holds them.
+    If oStream.Position < oStream.Length Then BalanceDetails = oReader.ReadString()
+    If oStream.Position < oStream.Length Then IsBalance = ReadBoolean(oReader)
+    If oStream.Position < oStream.Length Then ImportedIntradayFees = oReader.ReadDecimal()
+    If oStream.Position < oStream.Length Then ImportedIntradayCommissions = oReader.ReadDecimal()
+    If oStream.Position < oStream.Length Then ImportedIntradayCashAdjustments = oReader.ReadDecimal()
   End Sub
 
   Protected Overrides Function BuildMessageXML() As String
