@@ -340,7 +340,7 @@ Public Class MsgAccountUpdate3
         Set(value As DateTime)
             If mdMarginTime <> value Then
                 mdMarginTime = value
-
+                Changed = True
             End If
         End Set
     End Property
@@ -352,7 +352,7 @@ Public Class MsgAccountUpdate3
         Set(value As DateTime)
             If mdAlertingTime <> value Then
                 mdAlertingTime = value
-
+                Changed = True
             End If
         End Set
     End Property
@@ -505,8 +505,8 @@ Public Class MsgAccountUpdate3
         XMLUtil.SaveAttribute(MainNode, "PrevImportedNetLiq", mdecPrevImportedNetLiq)
         XMLUtil.SaveAttribute(MainNode, "PrevImportedNetLiqDate", mdPrevImportedNetLiqDate)
         XMLUtil.SaveAttribute(MainNode, "FilledDelta", mdecFilledDelta)
+        XMLUtil.SaveAttribute(MainNode, "WorkingDelta", mdecWorkingDelta)
         XMLUtil.SaveAttribute(MainNode, "MarginTime", mdMarginTime)
-        XMLUtil.SaveAttribute(MainNode, "AlertingMargin", mdecAlertingMargin)
         XMLUtil.SaveAttribute(MainNode, "AlertingTime", mdAlertingTime)
         XMLUtil.SaveAttribute(MainNode, "DayMargin", mdecDayMargin)
         XMLUtil.SaveAttribute(MainNode, "FullMargin", mdecFullMargin)
@@ -1169,10 +1169,10 @@ Public Class MsgAccountUpdate2
         XMLUtil.SaveAttribute(MainNode, "PrevImportedNetLiq", mdecPrevImportedNetLiq)
         XMLUtil.SaveAttribute(MainNode, "PrevImportedNetLiqDate", mdPrevImportedNetLiqDate)
         XMLUtil.SaveAttribute(MainNode, "FilledDelta", mdecFilledDelta)
+        XMLUtil.SaveAttribute(MainNode, "WorkingDelta", mdecWorkingDelta)
         XMLUtil.SaveAttribute(MainNode, "WorkingLongDelta", mdecWorkingLongDelta)
         XMLUtil.SaveAttribute(MainNode, "WorkingShortDelta", mdecWorkingShortDelta)
         XMLUtil.SaveAttribute(MainNode, "MarginTime", mdMarginTime)
-        XMLUtil.SaveAttribute(MainNode, "AlertingMargin", mdblAlertingMargin)
         XMLUtil.SaveAttribute(MainNode, "AlertingTime", mdAlertingTime)
         XMLUtil.SaveAttribute(MainNode, "DayMargin", mdecDayMargin)
         XMLUtil.SaveAttribute(MainNode, "FullMargin", mdecFullMargin)
