@@ -606,7 +606,7 @@ Public Class MsgCBOECSMMarketDataRefresh
 		PriceType = CInt(pbData(liOffset))
 		liOffset += 1
 		' ApplSeqNum takes four bytes on the wire, the same width EncodeUint32 writes it with.
-		ApplSeqNum = CInt(DecodeUint32(pbData, liOffset))
+		ApplSeqNum = CLng(DecodeUint32(pbData, liOffset))
 		liOffset += 4
 		PrevClosePx = DecodeDecimal(pbData, liOffset)
 		liOffset += 5

@@ -123,7 +123,7 @@ Public Class MsgCBOECSMMarketRefresh
         iIndex += 1
         PriceType = pbData(iIndex)
         iIndex += 1
-        ApplSeqNum = CInt(DecodeUint32(pbData, iIndex))
+        ApplSeqNum = CLng(DecodeUint32(pbData, iIndex))
         iIndex += 4
         ' A count of zero skips the loop and leaves an empty entry list.
         Dim iEntryCount As Integer = pbData(iIndex)
