@@ -50,8 +50,8 @@ Public Class EurexETI
 
          '' Order Entry
          Case 10100 : Return MessageType.EurexETINewOrderSingle
-         ' 10138, 10140 and 10142 decode here, but GetTemplateForMessageType has no case for
-         ' their types and returns 0 for them.
+         ' 10138, 10140 and 10142 decode here, and GetTemplateForMessageType maps their types
+         ' back to the same ids.
          Case 10138 : Return MessageType.EurexETINewOrderSingleorMultiLeg
          Case 10113 : Return MessageType.EurexETINewOrderMultiLeg
          Case 10101 : Return MessageType.EurexETINewOrderResponse
@@ -140,18 +140,21 @@ Public Class EurexETI
 
          '' Order Entry
          Case MessageType.EurexETINewOrderSingle : Return 10100
-         ' The SingleorMultiLeg types have no case here and fall through to 0.
+         ' The SingleorMultiLeg types map to 10138, 10140 and 10142.
+         Case MessageType.EurexETINewOrderSingleorMultiLeg : Return 10138
          Case MessageType.EurexETINewOrderMultiLeg : Return 10113
          Case MessageType.EurexETINewOrderResponse : Return 10101
          Case MessageType.EurexETIImmediateExecutionResponse : Return 10103
          Case MessageType.EurexETIBookOrderExecution : Return 10104
          Case MessageType.EurexETIReplaceOrderSingle : Return 10106
          Case MessageType.EurexETIReplaceOrderMultiLeg : Return 10114
+         Case MessageType.EurexETIReplaceOrderSingleorMultiLeg : Return 10140
          Case MessageType.EurexETIReplaceOrderResponse : Return 10107
          Case MessageType.EurexETICancelOrderSingle : Return 10109
          Case MessageType.EurexETICancelOrderMultiLeg : Return 10123
          Case MessageType.EurexETICancelOrderResponse : Return 10110
          Case MessageType.EurexETICancelOrderNotification : Return 10112
+         Case MessageType.EurexETICancelOrderSingleorMultiLeg : Return 10142
          Case MessageType.EurexETIOrderMassCancellationNotification : Return 10122
          Case MessageType.EurexETIExtendedOrderInformation : Return 10117
 
