@@ -417,6 +417,7 @@ Public Class FIXMDEntry
         SaveAttribute(loGroup, "SecurityTradingStatus", SecurityTradingStatus)
         SaveAttribute(loGroup, "MDGapIndicator", MDGapIndicator)
         SaveAttribute(loGroup, "AggressorTimestamp", AggressorTimestamp)
+        SaveAttribute(loGroup, "TransBkdTime", TransBkdTime)
         SaveAttribute(loGroup, "NumberOfBuyOrders", NumberOfBuyOrders)
         SaveAttribute(loGroup, "NumberOfSellOrders", NumberOfSellOrders)
         SaveAttribute(loGroup, "TotalNumberOfTrades", TotalNumberOfTrades)
