@@ -166,6 +166,7 @@ Public Class FIXTagValue
         mdTagValueMap.Clear()
         maTagValuePairs.Clear()
         moTagValuePairSegment.Clear()
+        miTagValuePairIndex = 0
     End Sub
 
     Public Function Translate() As String
@@ -328,7 +329,6 @@ Public Class FIXTagValue
             ' Setting a tag that is absent from the map does nothing, so tags cannot be added this
             ' way.
             If mdTagValueMap.ContainsKey(psTag) Then
-                mdTagValueMap.Item(psTag) = value
 
                 ' Only the first pair with this tag is rewritten; later duplicates keep their old
                 ' text. Every pair scanned before the match must begin with an integer tag, or
@@ -340,6 +340,7 @@ Public Class FIXTagValue
                         Exit For
                     End If
                 Next
+                mdTagValueMap.Item(psTag) = value
             End If
         End Set
     End Property
@@ -400,10 +401,12 @@ Public Class FIXTagValue
 
     Property FirstTagValuePair() As String
         Get
-            Return TagValuePair(0 Xor miTagValuePairIndex <> 0)
+            miTagValuePairIndex = 0
+            Return TagValuePair(0)
         End Get
         Set(ByVal value As String)
-            TagValuePair(0 Xor miTagValuePairIndex <> 0) = value
+            miTagValuePairIndex = 0
+            TagValuePair(0) = value
         End Set
     End Property
 
