@@ -1861,7 +1861,7 @@ Public Class FIXUtil
 
     Public ReadOnly Property Strikes(ByVal piIndex As Integer) As String
       Get
-        If msStrikes IsNot Nothing AndAlso piIndex > -1 And piIndex < msStrikes.Length Then
+        If msStrikes IsNot Nothing AndAlso piIndex > -1 AndAlso piIndex < msStrikes.Length Then
           Return (msStrikes(piIndex))
         Else
           Return (Nothing)
@@ -1968,7 +1968,7 @@ Public Class FIXUtil
               liTotalLen = loBinaryReader.ReadInt32
             End If
             If bBlocking Then
-              ReDim laCompressed(liTotalLen)
+              ReDim laCompressed(liTotalLen - 1)
             End If
             Dim lsPayloads As Short = 1
             If bBlocking Then
@@ -1985,7 +1985,7 @@ Public Class FIXUtil
                 Dim laToDecompress() As Byte = loBinaryReader.ReadBytes(liPayloadLen)
                 Dim laDecompressed As Byte() = (ZipUtil.UncompressBytes(laToDecompress, liMaxBlockSize, False))
                 If Not bBlocking Then
-                  ReDim laCompressed(laDecompressed.Length)
+                  ReDim laCompressed(laDecompressed.Length - 1)
                 End If
                 ' Each block is placed at i * 30000. Every block except the last must therefore
                 ' expand to exactly 30000 bytes, which is what the compress side produces.
