@@ -478,7 +478,7 @@ Public Class MsgICEImpactMarketSnapshot
                 EncodeIntegerValue(LastTradeQuantity, bw)
                 EncodeLongValue(LastTradeDateTime, bw)
                 EncodeLongValue(SettlementPriceDateTime, bw)
-                EncodeLongValue(LastMessageSequenceID, bw)
+                EncodeIntegerValue(LastMessageSequenceID, bw)
                 EncodeShortValue(ReservedField1, bw)
                 EncodeStringValue(OpenInterestDate, 10, bw)
                 EncodeStringValue(IsSettlePriceOfficial, 1, bw)
