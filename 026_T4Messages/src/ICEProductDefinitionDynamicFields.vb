@@ -247,9 +247,13 @@ Public Class ICEProductDefinitionDynamicFields
         End If
         If (BlockDetails IsNot Nothing) Then
             MsgICEImpactMessageBase.EncodeShortValue(CShort(29), poWriter)
+            ' The field body is built in its own MemoryStream so that its byte length is known
+            ' before the declared length is written ahead of it.
+            Dim blockFields As New MemoryStream
+            Dim blockWriter As New BinaryWriter(blockFields)
             ' The entry count goes out as one byte. More than 255 entries makes CType throw
             ' OverflowException before anything for this field is written.
-            MsgICEImpactMessageBase.EncodeByteValue(CType(BlockDetails.Count, Byte), poWriter)
+            MsgICEImpactMessageBase.EncodeByteValue(CType(BlockDetails.Count, Byte), blockWriter)
             For Each lCurr In BlockDetails
                 ' Each entry is built in its own MemoryStream so that its byte length is known
                 ' before the length prefix is written ahead of it.
@@ -263,9 +267,13 @@ Public Class ICEProductDefinitionDynamicFields
                 ' payload it is 12, and the reader seeks 12 bytes on from where the prefix byte
                 ' starts. A payload over 254 bytes makes the sum overflow Byte, and CType then
                 ' throws OverflowException.
-                MsgICEImpactMessageBase.EncodeByteValue(CType(abFields.Length + 1, Byte), poWriter)
-                poWriter.Write(abFields)
+                MsgICEImpactMessageBase.EncodeByteValue(CType(abFields.Length + 1, Byte), blockWriter)
+                blockWriter.Write(abFields)
             Next
+            blockWriter.Flush()
+            Dim abBlock As Byte() = blockFields.ToArray()
+            MsgICEImpactMessageBase.EncodeShortValue(CType(abBlock.Length, Int16), poWriter)
+            poWriter.Write(abBlock)
         End If
         If (RefSpreadProductID.HasValue) Then
             MsgICEImpactMessageBase.EncodeShortValue(CShort(30), poWriter)
@@ -364,7 +372,7 @@ Public Class ICEProductDefinitionDynamicFields
         End If
         If (ProductID.HasValue) Then
             MsgICEImpactMessageBase.EncodeShortValue(CShort(49), poWriter)
-            MsgICEImpactMessageBase.EncodeShortValue(CShort(1), poWriter)
+            MsgICEImpactMessageBase.EncodeShortValue(CShort(4), poWriter)
             MsgICEImpactMessageBase.EncodeIntegerValue(ProductID.Value, poWriter)
         End If
         If (NumOfCycles.HasValue) Then
