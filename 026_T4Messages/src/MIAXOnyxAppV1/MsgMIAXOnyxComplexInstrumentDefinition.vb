@@ -66,6 +66,7 @@ Public Class MsgMIAXOnyxComplexInstrumentDefinition
 #Region "Construction"
     Public Sub New()
         MyBase.New(MessageType.MIAXOnyxComplexInstrumentDefinition, MessageCategory.Misc)
+        Legs = New List(Of ComplexInstrumentLeg)
     End Sub
 
     Public Sub New(piMessageVersion As Short, pbData() As Byte)
@@ -114,9 +115,8 @@ Public Class MsgMIAXOnyxComplexInstrumentDefinition
         poWriter.Write(TradingCollarVariationType)
         WritePrice9(poWriter, TradingCollarVariation)
         poWriter.Write(Padding)
-        ' The leg count is one byte, so at most 255 legs fit. Legs is created only by parsing, so
-        ' a message built in code must set it before bytes or XML are built, or this line fails on
-        ' Nothing.
+        ' The leg count is one byte, so at most 255 legs fit. Legs is created by parsing or by the
+        ' parameterless constructor, so a message built in code starts with an empty list.
         poWriter.Write(CByte(Legs.Count))
         For Each lfDepth In Legs
             poWriter.Write(lfDepth.InstrumentID)
@@ -124,7 +124,7 @@ Public Class MsgMIAXOnyxComplexInstrumentDefinition
             ' Each leg is written as a 4-byte id, a 4-byte signed ratio, 4 zero bytes, the
             ' maturity date, then 6 zero bytes.
             poWriter.Write(ComplexInstrumentLeg.PaddingFirst)
-            poWriter.Write(lfDepth.MaturityDate)
+            poWriter.Write(CUShort(lfDepth.MaturityDate))
             poWriter.Write(ComplexInstrumentLeg.Padding)
         Next
         Return poStream.ToArray
