@@ -12,7 +12,7 @@ Public Class MsgMIAXOnyxAnticipatedOpeningPrice
 
     Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
         Get
-            Return MIAXDoMMessageType.AddOrderMessage
+            Return MIAXDoMMessageType.AnticipatedOpeningPrice
         End Get
     End Property
 

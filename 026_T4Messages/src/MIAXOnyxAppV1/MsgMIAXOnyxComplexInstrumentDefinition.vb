@@ -12,7 +12,7 @@ Public Class MsgMIAXOnyxComplexInstrumentDefinition
 
     Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
         Get
-            Return MIAXDoMMessageType.AddOrderMessage
+            Return MIAXDoMMessageType.ComplexInstrumentDefinition
         End Get
     End Property
 

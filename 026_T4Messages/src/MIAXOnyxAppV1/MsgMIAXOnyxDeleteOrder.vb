@@ -12,7 +12,7 @@ Public Class MsgMIAXOnyxDeleteOrder
 
     Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
         Get
-            Return MIAXDoMMessageType.AddOrderMessage
+            Return MIAXDoMMessageType.DeleteOrderMessage
         End Get
     End Property
 

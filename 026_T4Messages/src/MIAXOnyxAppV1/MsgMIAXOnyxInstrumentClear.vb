@@ -12,7 +12,7 @@ Public Class MsgMIAXOnyxInstrumentClear
 
     Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
         Get
-            Return MIAXDoMMessageType.AddOrderMessage
+            Return MIAXDoMMessageType.InstrumentClearMessage
         End Get
     End Property
 

@@ -12,7 +12,7 @@ Public Class MsgMIAXOnyxInstrumentTradingStatusNotification
 
     Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
         Get
-            Return MIAXDoMMessageType.AddOrderMessage
+            Return MIAXDoMMessageType.InstrumentTradingStatusNotification
         End Get
     End Property
 

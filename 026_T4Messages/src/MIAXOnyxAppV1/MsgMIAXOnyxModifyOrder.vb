@@ -12,7 +12,7 @@ Public Class MsgMIAXOnyxModifyOrder
 
     Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
         Get
-            Return MIAXDoMMessageType.AddOrderMessage
+            Return MIAXDoMMessageType.ModifyOrderMessage
         End Get
     End Property
 

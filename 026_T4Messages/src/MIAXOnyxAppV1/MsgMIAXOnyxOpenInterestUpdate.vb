@@ -12,7 +12,7 @@ Public Class MsgMIAXOnyxOpenInterestUpdate
 
     Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
         Get
-            Return MIAXDoMMessageType.AddOrderMessage
+            Return MIAXDoMMessageType.OpenInterestUpdate
         End Get
     End Property
 

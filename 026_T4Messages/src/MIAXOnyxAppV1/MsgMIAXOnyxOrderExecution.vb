@@ -37,7 +37,7 @@ Namespace MIAXOnyxAppV1
 
         Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
             Get
-                Return MIAXDoMMessageType.AddOrderMessage
+                Return MIAXDoMMessageType.OrderExecutionMessage
             End Get
         End Property
 

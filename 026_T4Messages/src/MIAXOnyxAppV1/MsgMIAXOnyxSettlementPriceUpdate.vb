@@ -23,7 +23,7 @@ Namespace MIAXOnyxAppV1
 
         Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
             Get
-                Return MIAXDoMMessageType.AddOrderMessage
+                Return MIAXDoMMessageType.SettlementPriceUpdate
             End Get
         End Property
 

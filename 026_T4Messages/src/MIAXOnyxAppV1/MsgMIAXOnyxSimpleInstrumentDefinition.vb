@@ -97,7 +97,7 @@ Namespace MIAXOnyxAppV1
 
         Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
             Get
-                Return MIAXDoMMessageType.AddOrderMessage
+                Return MIAXDoMMessageType.SimpleInstrumentDefinition
             End Get
         End Property
 

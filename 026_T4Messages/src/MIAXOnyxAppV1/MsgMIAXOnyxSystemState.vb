@@ -19,7 +19,7 @@ Namespace MIAXOnyxAppV1
 
         Public Overrides ReadOnly Property DoMMessageType As MIAXDoMMessageType
             Get
-                Return MIAXDoMMessageType.AddOrderMessage
+                Return MIAXDoMMessageType.SystemState
             End Get
         End Property
 

@@ -24,11 +24,11 @@ Namespace MIAXOnyxAppV1
         End Property
 
         Public Sub New()
-            MyBase.New(MessageType.MIAXOnyxSystemState, MessageCategory.Misc)
+            MyBase.New(MessageType.MIAXOnyxTotalVolumeUpdate, MessageCategory.Misc)
         End Sub
 
         Public Sub New(piMessageVersion As Short, pbData() As Byte)
-            MyBase.New(MessageType.MIAXOnyxSystemState, MessageCategory.Misc, piMessageVersion, pbData)
+            MyBase.New(MessageType.MIAXOnyxTotalVolumeUpdate, MessageCategory.Misc, piMessageVersion, pbData)
         End Sub
 
         Protected Overrides Sub InitMessageData()
