@@ -47,8 +47,6 @@ Namespace MIAXOnyxAppV1
 
             Writer.Write(CByte(Me.DoMMessage.DoMMessageType))
 
-            Writer.Write(Me.DoMMessage.Bytes.Length)
-
             Writer.Write(Me.DoMMessage.Bytes)
 
             Return ms.ToArray
