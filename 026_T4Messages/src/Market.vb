@@ -76,8 +76,7 @@ Public Class MsgMarketSnapshot
         Dim loMsg As Message = Nothing
         Dim i As Integer
 
-        ' A failure here is only traced. The bytes already written stay in the stream, and
-        ' Delayed is still appended after them.
+        ' A failure here is traced and then rethrown, so no partly written bytes are returned.
         Try
             ' The count is a 16-bit field and is read back with ReadInt16, so the list must
             ' hold no more than 32767 messages.
@@ -93,6 +92,7 @@ Public Class MsgMarketSnapshot
         Catch ex As Exception
 
             Trace.WriteLine(String.Format("MsgMarketSnapshot::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", moCol.Count, i, loMsg Is Nothing, ex.ToString, "Error"))
+            Throw
 
         End Try
 
@@ -370,6 +370,7 @@ Public Class MsgMarketSnapshotD
         Catch ex As Exception
 
             Trace.WriteLine(String.Format("MsgMarketSnapshot::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", moList.Count, i, loMsg Is Nothing, ex.ToString, "Error"))
+            Throw
 
         End Try
 
@@ -884,7 +885,7 @@ Public Class MsgMarketTradeHistoryD
         WriteBoolean(loStream, Delayed)
         Write7BitInt(loStream, loList.Count)
 
-        For Each t As TradeHistory In moList
+        For Each t As TradeHistory In loList
             Write7BitPrice(loStream, t.Price)
             Write7BitInt(loStream, t.Volume)
             Write7BitDatetime(loStream, t.Time)
