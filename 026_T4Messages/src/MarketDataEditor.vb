@@ -511,28 +511,30 @@ Public Class MarketDataEditor
 					liMinBidRows = Math.Min(loLegDepth.GetDepth().Bids.Count, liMinBidRows)
 				Next
 				Dim lsSpreadBids As String = Nothing
-				Dim loBidPrice As Price = Price.Zero
-				Dim liBidVolume As Integer = -1
-				For liDepthRow As Integer = 0 To liMinBidRows
+				For liDepthRow As Integer = 0 To liMinBidRows - 1
+					Dim loBidPrice As Price = Price.Zero
+					Dim liBidVolume As Integer = -1
+					Dim liLeg As Integer = -1
 					For Each loLeg As Message In plLegs
+						liLeg += 1
 						Dim llLegBids As List(Of MsgMarketDepthD.DepthLine) = DirectCast(GetSupportedMessage(loLeg), MsgMarketDepthD).GetDepth().Bids
 						' A leg with fewer rows than the current row index is skipped for that
 						' row.
 						If llLegBids IsNot Nothing AndAlso liDepthRow < llLegBids.Count Then
 							Dim liRatio As Integer = 1
-							If (plLegQuantityRatios IsNot Nothing) AndAlso (liDepthRow < plLegQuantityRatios.Count) Then
-								liRatio = plLegQuantityRatios(liDepthRow)
-								If (plLegPriceMultipliers IsNot Nothing) AndAlso (liDepthRow < plLegPriceMultipliers.Count) Then
+							If (plLegQuantityRatios IsNot Nothing) AndAlso (liLeg < plLegQuantityRatios.Count) Then
+								liRatio = plLegQuantityRatios(liLeg)
+								If (plLegPriceMultipliers IsNot Nothing) AndAlso (liLeg < plLegPriceMultipliers.Count) Then
 									' The price ratio is the quantity ratio scaled by the price
 									' multiplier and rounded to an Integer with banker's rounding:
 									' 3 × 0.5 = 1.5 rounds to 2, and 2 × 0.25 = 0.5 rounds to 0.
-									liRatio = Convert.ToInt32(liRatio * plLegPriceMultipliers(liDepthRow))
+									liRatio = Convert.ToInt32(liRatio * plLegPriceMultipliers(liLeg))
 								End If
 							End If
-							loBidPrice = loBidPrice + (llLegBids(liDepthRow).Price * plLegSides(liDepthRow) * liRatio)
+							loBidPrice = loBidPrice + (llLegBids(liDepthRow).Price * plLegSides(liLeg) * liRatio)
 							Dim liQtyRatio As Integer = 1
-							If (plLegQuantityRatios IsNot Nothing) AndAlso (liDepthRow < plLegQuantityRatios.Count) Then
-								liQtyRatio = plLegQuantityRatios(liDepthRow)
+							If (plLegQuantityRatios IsNot Nothing) AndAlso (liLeg < plLegQuantityRatios.Count) Then
+								liQtyRatio = plLegQuantityRatios(liLeg)
 							End If
 							' Leg volume is divided by the quantity ratio and rounded the same
 							' way, so 10 / 4 = 2.5 gives 2. The running maximum starts at -1, so
@@ -541,10 +543,10 @@ Public Class MarketDataEditor
 							' which is caught as False.
 							liBidVolume = Math.Max(Convert.ToInt32(CDbl(llLegBids(liDepthRow).Volume) / CDbl(liQtyRatio)), liBidVolume)
 
-							lsSpreadBids = lsSpreadBids & "(" & loBidPrice.ToString & "," & liBidVolume & ") "
 						End If
 
 					Next
+					lsSpreadBids = lsSpreadBids & "(" & loBidPrice.ToString & "," & liBidVolume & ") "
 				Next
 				If Not String.IsNullOrWhiteSpace(lsSpreadBids) Then
 					Trace.WriteLine(String.Format("{0} - SpreadBids {1}", psSpreadMarketID, lsSpreadBids), msMarketDataEditorTracer)
@@ -560,30 +562,32 @@ Public Class MarketDataEditor
 					liMinOfferRows = Math.Min(loLegDepth.GetDepth().Offers.Count, liMinOfferRows)
 				Next
 				Dim lsSpreadOffers As String = Nothing
-				Dim loOfferPrice As Price = Price.Zero
-				Dim liOfferVolume As Integer = -1
-				For liDepthRow As Integer = 0 To liMinOfferRows
+				For liDepthRow As Integer = 0 To liMinOfferRows - 1
+					Dim loOfferPrice As Price = Price.Zero
+					Dim liOfferVolume As Integer = -1
+					Dim liLeg As Integer = -1
 					For Each loLeg As Message In plLegs
+						liLeg += 1
 						Dim llLegOffers As List(Of MsgMarketDepthD.DepthLine) = DirectCast(GetSupportedMessage(loLeg), MsgMarketDepthD).GetDepth().Offers
 						If llLegOffers IsNot Nothing AndAlso liDepthRow < llLegOffers.Count Then
 							Dim liRatio As Integer = 1
-							If (plLegQuantityRatios IsNot Nothing) AndAlso (liDepthRow < plLegQuantityRatios.Count) Then
-								liRatio = plLegQuantityRatios(liDepthRow)
-								If (plLegPriceMultipliers IsNot Nothing) AndAlso (liDepthRow < plLegPriceMultipliers.Count) Then
-									liRatio = Convert.ToInt32(liRatio * plLegPriceMultipliers(liDepthRow))
+							If (plLegQuantityRatios IsNot Nothing) AndAlso (liLeg < plLegQuantityRatios.Count) Then
+								liRatio = plLegQuantityRatios(liLeg)
+								If (plLegPriceMultipliers IsNot Nothing) AndAlso (liLeg < plLegPriceMultipliers.Count) Then
+									liRatio = Convert.ToInt32(liRatio * plLegPriceMultipliers(liLeg))
 								End If
 							End If
-							loOfferPrice = loOfferPrice + (llLegOffers(liDepthRow).Price * plLegSides(liDepthRow) * liRatio)
+							loOfferPrice = loOfferPrice + (llLegOffers(liDepthRow).Price * plLegSides(liLeg) * liRatio)
 							Dim liQtyRatio As Integer = 1
-							If (plLegQuantityRatios IsNot Nothing) AndAlso (liDepthRow < plLegQuantityRatios.Count) Then
-								liQtyRatio = plLegQuantityRatios(liDepthRow)
+							If (plLegQuantityRatios IsNot Nothing) AndAlso (liLeg < plLegQuantityRatios.Count) Then
+								liQtyRatio = plLegQuantityRatios(liLeg)
 							End If
 							liOfferVolume = Math.Max(Convert.ToInt32(CDbl(llLegOffers(liDepthRow).Volume) / CDbl(liQtyRatio)), liOfferVolume)
 
-							lsSpreadOffers = lsSpreadOffers & "(" & loOfferPrice.ToString & "," & liOfferVolume & ") "
 						End If
 
 					Next
+					lsSpreadOffers = lsSpreadOffers & "(" & loOfferPrice.ToString & "," & liOfferVolume & ") "
 				Next
 				If Not String.IsNullOrWhiteSpace(lsSpreadOffers) Then
 					Trace.WriteLine(String.Format("{0} - SpreadOffers {1}", psSpreadMarketID, lsSpreadOffers), msMarketDataEditorTracer)
@@ -787,14 +791,14 @@ Public Class MarketDataEditor
 				Next
 				Dim lsFirmMessageSeqNumbers As String = Nothing
 				Dim liFirmMessageSeqNumbersCount As Integer = ReadInt(lReader, IntSize.Byte)
-				For liFirmMessageSeqNumber As Integer = 1 To liFirmMessageSeqNumbersCount - 1
+				For liFirmMessageSeqNumber As Integer = 0 To liFirmMessageSeqNumbersCount - 1
 					Dim liTime As Integer = liMessageID + ReadInt(lReader, lenSizeOfTime) * liType
 					Dim liRecoverySeqNum As Integer = ReadInt(lReader, lenSizeOfTagValue)
 					lsFirmMessageSeqNumbers = lsFirmMessageSeqNumbers & "[" & liTime.ToString & "," & liRecoverySeqNum.ToString & "]"
 				Next
 				Dim lsPacketSeqNumbers As String = Nothing
 				Dim liPacketSeqNumbersCount As Integer = ReadInt(lReader, IntSize.Byte)
-				For liPacketSeqNumber As Integer = 1 To liPacketSeqNumbersCount - 1
+				For liPacketSeqNumber As Integer = 0 To liPacketSeqNumbersCount - 1
 					Dim liTime As Integer = liMessageID + ReadInt(lReader, lenSizeOfTime) * liType
 					Dim liRecoverySeqNum As Integer = ReadInt(lReader, lenSizeOfTagValue)
 					lsPacketSeqNumbers = lsPacketSeqNumbers & "[" & liTime.ToString & "," & liRecoverySeqNum.ToString & "]"
