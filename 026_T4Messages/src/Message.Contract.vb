@@ -51,19 +51,20 @@ Public Class MsgContractQuote
     Dim luSizeTime As IntSize = IntSize.Byte
     Dim luSizeVolume As IntSize = IntSize.Byte
     Dim luSizePrice As IntSize = IntSize.Byte
+    Dim lMaxTime As Long = 0
 
     For Each lOQuote In Quotes
-      If lBaseTime = 0 Then
+      If lOQuote.Time.Ticks > 0 AndAlso (lBaseTime = 0 OrElse lOQuote.Time.Ticks < lBaseTime) Then
         lBaseTime = lOQuote.Time.Ticks
       End If
-      ' Each quote's Time is overwritten in place with its offset from lBaseTime. lBaseTime is
-      ' the ticks of the first quote whose Time is nonzero, and times earlier than it become 0.
-      ' Example: times of 1000 and 1250 ticks give base 1000 and offsets 0 and 250. After this
-      ' method the list holds offsets, not absolute times.
-      lOQuote.Time = New Date(Math.Max(0, lOQuote.Time.Ticks - lBaseTime))
-      ' Each size is fed back into the next call, so the three sizes cover every quote. The
-      ' reader then uses one size for every quote's time, price or volume field.
-      luSizeTime = GetMaxLongSize(lOQuote.Time.Ticks, luSizeTime)
+      ' Each quote is written as its offset from lBaseTime. lBaseTime is the ticks of the
+      ' smallest nonzero quote Time, and a zero Time is written as offset 0.
+      ' Example: times of 1000 and 1250 ticks give base 1000 and offsets 0 and 250. The quotes
+      ' in the list keep their absolute times.
+      lMaxTime = Math.Max(lMaxTime, lOQuote.Time.Ticks)
+      ' Each size is fed back into the next call, so the price and volume sizes cover every
+      ' quote, and the time size covers the largest offset. The reader then uses one size for
+      ' every quote's time, price or volume field.
       luSizePrice = GetMaxLongSize(lOQuote.BidTicks, luSizePrice)
       luSizePrice = GetMaxLongSize(lOQuote.OfferTicks, luSizePrice)
       luSizePrice = GetMaxLongSize(lOQuote.BidRealTicks, luSizePrice)
@@ -73,6 +74,7 @@ Public Class MsgContractQuote
       luSizeVolume = GetMaxLongSize(lOQuote.BidRealVolume, luSizeVolume)
       luSizeVolume = GetMaxLongSize(lOQuote.OfferRealVolume, luSizeVolume)
     Next lOQuote
+    luSizeTime = GetMaxLongSize(lMaxTime - lBaseTime, luSizeTime)
     'And that's how it's actually built
     WriteShortString(lsrResult, ExchangeID)
     WriteShortString(lsrResult, ContractID)
@@ -90,7 +92,7 @@ Public Class MsgContractQuote
 
     For Each lQuote In Quotes
       WriteShortString(lsrResult, lQuote.MarketID)
-      WriteLong(lsrResult, lQuote.Time.Ticks, CType(luSizeTime, IntSize))
+      WriteLong(lsrResult, Math.Max(0, lQuote.Time.Ticks - lBaseTime), CType(luSizeTime, IntSize))
       WriteInt(lsrResult, lQuote.BidVolume, luSizeVolume)
       ' The tick value follows only when volume is above 0. The parser applies the same test, so
       ' a side with zero or negative volume carries no price bytes.
