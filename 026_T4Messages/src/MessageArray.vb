@@ -142,6 +142,7 @@ Public Class MessageArray
       Next
     Catch ex As Exception
       Trace.WriteLine(String.Format("MessageArray::BaseBuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", moCol.Count, i, loMsg Is Nothing, ex.ToString, "Error"))
+      Throw
     End Try
   End Sub
 

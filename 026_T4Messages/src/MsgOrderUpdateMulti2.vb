@@ -55,9 +55,8 @@ Public Class MsgOrderUpdateMulti2
         WriteShortString(oBinaryWriter, Update.AccountID)
         WriteBoolean(oBinaryWriter, Update.Historical)
 
-        ' An error ends the loop and is only traced, and the bytes written so far are still
-        ' returned. The item count has already been written ahead of them, so callers get no
-        ' exception.
+        ' An error ends the loop, is traced and then rethrown, so no partly written bytes are
+        ' returned.
         Try
             ' The count is written at Short width, so the batch must fit in that range.
             Message.WriteInt(oBinaryWriter, Update.Count, Message.IntSize.Short)
@@ -94,6 +93,7 @@ Public Class MsgOrderUpdateMulti2
         Catch ex As Exception
             Trace.WriteLine(String.Format("MsgOrderUpdateMulti2::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", _
                                             Update.Count, i, (omsg Is Nothing), ex.ToString, "Error"))
+            Throw
         End Try
 
 

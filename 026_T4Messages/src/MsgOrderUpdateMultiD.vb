@@ -114,8 +114,8 @@ Public Class MsgOrderUpdateMultiD
         WriteShortString(oBinaryWriter, AccountID)
         WriteBoolean(oBinaryWriter, Historical)
 
-        ' As in MsgOrderUpdateMulti2, an error is only traced and a partial byte array is
-        ' returned.
+        ' As in MsgOrderUpdateMulti2, an error is traced and then rethrown, so no partly
+        ' written bytes are returned.
         Try
             Write7BitInt(oBinaryWriter, List.Count)
 
@@ -132,6 +132,7 @@ Public Class MsgOrderUpdateMultiD
         Catch ex As Exception
             Trace.WriteLine(String.Format("MsgOrderUpdateMultiD::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", _
                                             List.Count, i, (omsg Is Nothing), ex.ToString, "Error"))
+            Throw
         End Try
 
 
