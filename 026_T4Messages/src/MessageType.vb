@@ -332,7 +332,7 @@ Public Enum MessageType
     MarketHighLow = 408
     <Api.ApiName("marketCreationRequest")>
     MarketCreationRequest = 410
-    <Api.ApiName("createUDSResponse")>
+    <Api.ApiName("marketFilterRequest")>
     MarketFilterRequest = 411
     <Obsolete("Not needed when all clients are running 4.7.14", False)>
     MarketTradeVolume = 412
