@@ -536,6 +536,7 @@ Public Class MsgAccountDetails
         poExisting.MaxWorkingLongDelta = poNew.MaxWorkingLongDelta
         poExisting.MaxWorkingShortDelta = poNew.MaxWorkingShortDelta
         poExisting.Delayed = poNew.Delayed
+        poExisting.GroupName = poNew.GroupName
         poExisting.OptionsSettlement = poNew.OptionsSettlement
         poExisting.UsePremiumForMargin = poNew.UsePremiumForMargin
         poExisting.WarningThresholdMinNetEquity = poNew.WarningThresholdMinNetEquity
