@@ -510,8 +510,8 @@ Public Class MsgAccountUpdateKafka
         XMLUtil.SaveAttribute(moNode, "PrevImportedNetLiqDate", mdPrevImportedNetLiqDate)
 
         XMLUtil.SaveAttribute(moNode, "FilledDelta", mdecFilledDelta)
+        XMLUtil.SaveAttribute(moNode, "WorkingDelta", mdecWorkingDelta)
         XMLUtil.SaveAttribute(moNode, "MarginTime", mdMarginTime)
-        XMLUtil.SaveAttribute(moNode, "AlertingMargin", mdecAlertingMargin)
         XMLUtil.SaveAttribute(moNode, "AlertingTime", mdAlertingTime)
         XMLUtil.SaveAttribute(moNode, "DayMargin", mdecDayMargin)
         XMLUtil.SaveAttribute(moNode, "FullMargin", mdecFullMargin)
