@@ -6,7 +6,9 @@ Public Class MsgAuthenticationTokenRequest
 
     Private Const mciMessageVersion As Short = 2
     Public UserID As String
-    Public IdentityOnly As Boolean = False ' False - user, True - PAT token
+    ' No initializer: ParseMessageBytes runs inside the base constructor, and an initializer here
+    ' would run after it and reset the parsed flag.
+    Public IdentityOnly As Boolean ' False - user, True - PAT token
 
     Public Sub New()
         MyBase.New(MessageType.AuthenticationTokenRequest, MessageCategory.Misc, mciMessageVersion)
@@ -30,7 +32,7 @@ Public Class MsgAuthenticationTokenRequest
         ' A Nothing UserID is sent as "", because BinaryWriter.Write rejects Nothing.
         moWriter.Write(IfNull(UserID, ""))
 
-        ' ParseMessageBytes reads this flag only when MessageVersion is above 14.
+        ' ParseMessageBytes reads this flag only when MessageVersion is at least mciMessageVersion.
         moWriter.Write(IdentityOnly)
 
         Return moMemoryStream.ToArray
@@ -43,8 +45,8 @@ Public Class MsgAuthenticationTokenRequest
 
         UserID = moReader.ReadString
 
-        ' At or below that version the byte is not read and IdentityOnly stays False.
-        If MessageVersion > 14 Then
+        ' Below that version the byte is not read and IdentityOnly stays False.
+        If MessageVersion >= mciMessageVersion Then
             IdentityOnly = moReader.ReadBoolean
         Else
             IdentityOnly = False
