@@ -118,6 +118,12 @@ Public MustInherit Class MsgCBOECSM : Inherits Message
     ' 2.
     sbSignificantDigits = CType((Decimal.GetBits(pVal)(3) >> 16) And &H1F, SByte)
 
+    ' The scale is lowered until the mantissa fits in 32 bits, rounding away the excess digits.
+    Do While sbSignificantDigits > 0 AndAlso Math.Abs(Math.Round(pVal, sbSignificantDigits)) * Convert.ToDecimal(10 ^ sbSignificantDigits) > Int32.MaxValue
+      sbSignificantDigits = CType(sbSignificantDigits - 1, SByte)
+    Loop
+    pVal = Math.Round(pVal, sbSignificantDigits)
+
     ' The negated scale is written as one signed byte, then the value scaled to an integer
     ' mantissa. 12.34 becomes FE 00 00 04 D2, which DecodeDecimal reads back.
     poWriter.Write(-sbSignificantDigits)
