@@ -98,11 +98,11 @@ Public Class MsgCFEPITCHFuturesInstrumentDefinition
 
         'Write out the variance info, if caller wants it.
         If (FuturesFlags And 1) = 1 Then
-            ' On a MemoryStream, seeking beyond the 39 fixed bytes and then writing leaves a
-            ' zero-filled gap up to the offset. An offset below 39 writes over fixed fields
-            ' already written. When bit 0 is set, no legs are written, even if LegCount is
-            ' above zero.
-            loStreamWriter.BaseStream.Seek(VarianceBlockOffset, SeekOrigin.Begin)
+            ' Offsets map to stream position offset - 2, as in ParseMessageBytes. On a
+            ' MemoryStream, seeking beyond the 39 fixed bytes and then writing leaves a
+            ' zero-filled gap up to that position. An offset below 41 writes over fixed fields
+            ' already written. Legs are written separately whenever LegCount is above zero.
+            loStreamWriter.BaseStream.Seek(VarianceBlockOffset - 2, SeekOrigin.Begin)
             WritePITCHInt64(RealizeVariance, loStreamWriter)
             WritePITCHUInt16(NumExpectedPrices, loStreamWriter)
             WritePITCHUInt16(NumElapsedReturns, loStreamWriter)
@@ -112,10 +112,12 @@ Public Class MsgCFEPITCHFuturesInstrumentDefinition
             WritePITCHInt64(PreviousARMVM, loStreamWriter)
             WritePITCHInt64(FedFundsRate, loStreamWriter)
 
-        ElseIf LegCount > 0 Then
+        End If
+
+        If LegCount > 0 Then
             ' Legs must hold at least LegCount entries or the indexing throws. With LegCount 2
             ' the block is 2 * 10 = 20 bytes.
-            loStreamWriter.BaseStream.Seek(LegOffset, SeekOrigin.Begin)
+            loStreamWriter.BaseStream.Seek(LegOffset - 2, SeekOrigin.Begin)
 
             For i = 0 To LegCount - 1
                 WritePITCHInt32(Legs(i).LegRatio, loStreamWriter)
