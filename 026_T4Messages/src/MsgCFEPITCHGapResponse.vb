@@ -68,6 +68,7 @@ Public Class MsgCFEPITCHGapResponse
             Unit = ReadPITCHByte(loStreamReader)
             Sequence = ReadPITCHUInt32(loStreamReader)
             Count = ReadPITCHUInt16(loStreamReader)
+            Status = System.Text.Encoding.ASCII.GetString(loStreamReader.ReadBytes(1))
         End Using
 
     End Sub
