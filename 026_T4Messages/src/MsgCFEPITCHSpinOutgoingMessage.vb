@@ -77,8 +77,8 @@ Public Class MsgCFEPITCHSpinOutgoingMessage
         Using oReader As New BinaryReader(New MemoryStream(pbData))
             Dim liTotalLength As Integer = ReadPITCHInt16(oReader)
             Dim liMessagesInSpin As Integer = ReadPITCHByte(oReader)
-            Dim liUnit As Integer = ReadPITCHByte(oReader)
-            Dim liSequence As Integer = ReadPITCHInt32(oReader)
+            Unit = ReadPITCHByte(oReader)
+            Sequence = ReadPITCHInt32(oReader)
 
             ' A packet with no messages leaves PITCHMessage as it was.
             If liMessagesInSpin = 0 Then
