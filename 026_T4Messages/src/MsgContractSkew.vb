@@ -69,9 +69,9 @@ Public Class MsgContractSkew : Inherits Message
             moWriter.Write(moExpiry.TradeDate.Ticks)
             moWriter.Write(moExpiry.Time.Ticks)
             moWriter.Write(moExpiry.TimeInYears)
-            ' Written as invariant text with up to 29 decimals, so parsing it back does not depend
-            ' on the machine's culture.
-            WriteShortString(moWriter, moExpiry.UnderlyingCash.ToString("0.#############################", Globalization.NumberFormatInfo.InvariantInfo))
+            ' Written as invariant round-trip text, so parsing it back does not depend on the
+            ' machine's culture and gives back the same Double.
+            WriteShortString(moWriter, moExpiry.UnderlyingCash.ToString("R", Globalization.NumberFormatInfo.InvariantInfo))
 
             ' Skip any sentinel "no volatility" values (65535)
             Dim vol_thresh As Double = 6.5535
@@ -90,7 +90,7 @@ Public Class MsgContractSkew : Inherits Message
             moWriter.Write(baseKnots.Count)
 
             For Each kvp In baseKnots
-                WriteShortString(moWriter, kvp.Key.ToString("0.#############################", Globalization.NumberFormatInfo.InvariantInfo))
+                WriteShortString(moWriter, kvp.Key.ToString("R", Globalization.NumberFormatInfo.InvariantInfo))
                 WriteVolatility(moWriter, kvp.Value)
             Next
         Next
@@ -225,7 +225,7 @@ Public Class MsgContractSkew : Inherits Message
                 Dim vol As Double?
                 ' Knots are looked up by exact Double equality of the cash value.
                 If poOther.BaseKnots.TryGetValue(baseKnot.Key, vol) = False Then Return True
-                If baseKnot.Value <> vol Then Return True
+                If Not Nullable.Equals(baseKnot.Value, vol) Then Return True
             Next
 
             Return False
