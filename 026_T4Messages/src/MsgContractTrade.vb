@@ -174,7 +174,7 @@ Inherits Message
             loTrade.MarketID = ""
          End If
          ' The time is rebuilt as the base time plus the stored offset.
-         loTrade.Time = New DateTime(lnFirstTime + ReadInt(loBinaryReader, leTimeIntSize))
+         loTrade.Time = New DateTime(lnFirstTime + ReadLong(loBinaryReader, leTimeIntSize))
          loTrade.TotalTradedVolume = ReadInt(loBinaryReader, leVolumeIntSize)
          loTrade.LastTradeTicks = ReadInt(loBinaryReader, leTickIntSize)
          loTrade.LastTradeVolume = ReadInt(loBinaryReader, leLastTradeVolumeIntSize)
