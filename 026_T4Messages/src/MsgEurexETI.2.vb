@@ -452,10 +452,10 @@ Public Class MsgEurexETINews
                     ' A VarText longer than 65535 characters makes Convert.ToUInt16 throw an
                     ' OverflowException before the cap is reached.
                     length = Convert.ToUInt16(VarText.Length)
-                    ' Adds the remainder modulo 8 rather than rounding up to a multiple of 8.
-                    ' So 13 characters give 13 + 5 = 18, 16 characters stay 16, and 1997 give
-                    ' 1997 + 5 = 2002, which the cap then cuts to 2000.
-                    length += Convert.ToUInt16(length Mod 8)
+                    ' Rounds up to a multiple of 8.
+                    ' So 13 characters give 13 + 3 = 16, 16 characters stay 16, and 1997 give
+                    ' 1997 + 3 = 2000, which the cap leaves at 2000.
+                    length += Convert.ToUInt16((8 - length Mod 8) Mod 8)
                     length = Math.Min(length, Convert.ToUInt16(2000))
                 End If
                 ' The counter comes before the headline and pad, so the reader knows the
@@ -475,7 +475,7 @@ Public Class MsgEurexETINews
                 Dim length As UInt16 = 0
                 If Not VarText Is Nothing Then
                     length = Convert.ToUInt16(VarText.Length)
-                    length += Convert.ToUInt16(length Mod 8)
+                    length += Convert.ToUInt16((8 - length Mod 8) Mod 8)
                     length = Math.Min(length, Convert.ToUInt16(2000))
                 End If
                 ETIWriteCounter16(oWriter, length)

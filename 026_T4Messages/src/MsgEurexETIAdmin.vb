@@ -637,16 +637,16 @@ Partial Public Class MsgEurexETIUserLogoutNotification
                 ETIWriteUInt8(mbwWriter, UserStatus)
                 ETIWritePad(mbwWriter, 3)
                 ETIWriteUInt32(mbwWriter, Username)
-                ' The text length is the string length plus that length mod 8, capped at 2000.
-                ' For 13 characters, 13 + 5 = 18. For 1995, 1995 + 3 = 1998. For 1998, 1998 +
-                ' 6 = 2004, which is capped to 2000. The same count goes in the counter and
-                ' bounds the string write.
+                ' The text length is the string length rounded up to a multiple of 8, capped at
+                ' 2000. For 13 characters, 13 + 3 = 16. For 1995, 1995 + 5 = 2000. For 2001,
+                ' 2001 + 7 = 2008, which is capped to 2000. The same count goes in the counter
+                ' and bounds the string write.
                 Dim uVarTextLength As UInt16 = 0
                 ' A null VarText gives a zero length, and so does an empty string. Both are
                 ' sent with no text bytes.
                 If Not VarText Is Nothing Then
                     uVarTextLength = CType(VarText.Length, UInt16)
-                    uVarTextLength += CType(uVarTextLength Mod 8, UInt16)
+                    uVarTextLength += CType((8 - uVarTextLength Mod 8) Mod 8, UInt16)
                     uVarTextLength = Math.Min(uVarTextLength, CType(2000, UInt16))
                 End If
                 ETIWriteCounter16(mbwWriter, uVarTextLength)
@@ -661,7 +661,7 @@ Partial Public Class MsgEurexETIUserLogoutNotification
                 Dim uVarTextLength As UInt16 = 0
                 If Not VarText Is Nothing Then
                     uVarTextLength = CType(VarText.Length, UInt16)
-                    uVarTextLength += CType(uVarTextLength Mod 8, UInt16)
+                    uVarTextLength += CType((8 - uVarTextLength Mod 8) Mod 8, UInt16)
                     uVarTextLength = Math.Min(uVarTextLength, CType(2000, UInt16))
                 End If
                 ETIWriteUInt32(mbwWriter, Username)

@@ -68,11 +68,11 @@ Public Class MsgEurexETIGapFill
                 Dim VarText_V As UInt16 = 0
                 If VarText IsNot Nothing Then
                     VarText_V = Convert.ToUInt16(VarText.Length)
-                    ' The stored length is the text length plus its remainder mod 8, capped at
-                    ' 2000. For example, 13 characters give 13 + 5 = 18, and 1998 characters give
-                    ' 2004, which is capped to 2000. A text longer than 65535 characters throws
-                    ' OverflowException in Convert.ToUInt16.
-                    VarText_V += Convert.ToUInt16(VarText_V Mod 8)
+                    ' The stored length is the text length rounded up to a multiple of 8, capped
+                    ' at 2000. For example, 13 characters give 13 + 3 = 16, and 2001 characters
+                    ' give 2008, which is capped to 2000. A text longer than 65535 characters
+                    ' throws OverflowException in Convert.ToUInt16.
+                    VarText_V += Convert.ToUInt16((8 - VarText_V Mod 8) Mod 8)
                     VarText_V = Math.Min(VarText_V, Convert.ToUInt16(2000))
                 End If
                 ETIWriteCounter16(oBw, VarText_V)
@@ -89,7 +89,7 @@ Public Class MsgEurexETIGapFill
                 Dim VarText_V As UInt16 = 0
                 If VarText IsNot Nothing Then
                     VarText_V = Convert.ToUInt16(VarText.Length)
-                    VarText_V += Convert.ToUInt16(VarText_V Mod 8)
+                    VarText_V += Convert.ToUInt16((8 - VarText_V Mod 8) Mod 8)
                     VarText_V = Math.Min(VarText_V, Convert.ToUInt16(2000))
                 End If
                 ETIWriteCounter16(oBw, VarText_V)
