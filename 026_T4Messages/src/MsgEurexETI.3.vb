@@ -145,9 +145,10 @@ Public Class MsgEurexETIOrderMassCancellationNotification
     Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
         Dim vstream As New MemoryStream(pbData)
         Dim vreader As New BinaryReader(vstream, Encoding.UTF8)
-        ' The not-affected list is replaced before reading, so entries from an earlier parse
-        ' are not kept alongside the new ones.
+        ' Both order lists are replaced before reading, so entries from an earlier parse are
+        ' not kept alongside the new ones.
         Me.NotAffectedOrders = New List(Of ETINotAffectedOrder)
+        Me.AffectedOrders = New List(Of ETIAffectedOrder)
 
         ' An unlisted version matches no Case, so no field is read and NotAffectedOrders stays
         ' an empty list.
@@ -580,11 +581,11 @@ Public Class MsgEurexETIReject
                 Dim vCounter As UInt16 = 0
                 If Me.VarText IsNot Nothing Then
                     vCounter = Me.VarText.Length
-                    ' The counter is the text length plus that length modulo 8: 13 characters
-                    ' give 18, 16 give 16 and 5 give 10. The same value sizes both the counter
-                    ' field and the string written after the pad.
-                    vCounter += vCounter Mod 8
-                    ' The counter never exceeds 2000: 1999 characters (1999 + 7 = 2006) give
+                    ' The counter is the text length rounded up to a multiple of 8: 13
+                    ' characters give 16, 16 give 16 and 5 give 8. The same value sizes both the
+                    ' counter field and the string written after the pad.
+                    vCounter += (8 - vCounter Mod 8) Mod 8
+                    ' The counter never exceeds 2000: 1999 characters (1999 + 1 = 2000) give
                     ' 2000.
                     vCounter = Math.Min(vCounter, 2000)
                 End If
@@ -603,7 +604,7 @@ Public Class MsgEurexETIReject
                 Dim vCounter As UInt16 = 0
                 If Me.VarText IsNot Nothing Then
                     vCounter = Me.VarText.Length
-                    vCounter += vCounter Mod 8
+                    vCounter += (8 - vCounter Mod 8) Mod 8
                     vCounter = Math.Min(vCounter, 2000)
                 End If
                 ETIWriteCounter16(vwriter, vCounter)
