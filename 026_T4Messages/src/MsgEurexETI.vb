@@ -742,6 +742,7 @@ Public Class MsgEurexETICancelOrderSingle
 		XMLUtil.SaveAttribute(objRoot, "MarketSegmentID", MarketSegmentID)
 		XMLUtil.SaveAttribute(objRoot, "SimpleSecurityID", SimpleSecurityID)
 		XMLUtil.SaveAttribute(objRoot, "TargetPartyIDSessionID", TargetPartyIDSessionID)
+		XMLUtil.SaveAttribute(objRoot, "OrderOrigination", OrderOrigination)
 		XMLUtil.SaveAttribute(objRoot, "RegulatoryID", RegulatoryID)
 		XMLUtil.SaveAttribute(objRoot, "ComplianceID", ComplianceID)
 		XMLUtil.SaveAttribute(objRoot, "PartyIDInvestmentDecisionMaker", PartyIDInvestmentDecisionMaker)
