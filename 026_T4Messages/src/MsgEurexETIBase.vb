@@ -64,6 +64,7 @@ Public MustInherit Class MsgEurexETIBase
     Me.SenderSubID = Nothing
     Me.TrdRegTSTimeIn = Nothing
     Me.TrdRegTSTimeOut = Nothing
+    Me.NotificationIn = Nothing
     Me.RequestTime = Nothing
     Me.SendingTime = Nothing
     Me.RequestOut = Nothing
@@ -477,7 +478,7 @@ Public MustInherit Class MsgEurexETIBase
   Protected Sub ETIWriteQty(ByVal poWriter As BinaryWriter, ByVal piValue As Double?)
     Select Case Me.MessageVersion
       Case 1, 2, 25, 30, 40, 50, 60, 61
-        ETIWriteInt32(poWriter, Convert.ToInt32(piValue))
+        ETIWriteInt32(poWriter, If(piValue.HasValue, CType(Convert.ToInt32(piValue.Value), Int32?), Nothing))
       Case 70, 71, 80, 81, 90, 91, 100, 101, 110, 111, 120, 121, 130, 131, 140
         ETIWriteFloat4(poWriter, piValue)
     End Select
@@ -500,7 +501,7 @@ Public MustInherit Class MsgEurexETIBase
   Protected Function ETIReadUTCTimestamp(ByVal poReader As BinaryReader) As Date?
     Dim ulNanos As UInt64? = ETIReadUInt64(poReader)
     If ulNanos.HasValue Then
-      Return mdEpoch.AddTicks(Convert.ToInt64(ulNanos / 100UL))
+      Return mdEpoch.AddTicks(Convert.ToInt64(ulNanos.Value \ 100UL))
     Else
       Return Nothing
     End If
