@@ -1172,6 +1172,7 @@ Public Class MsgEurexETIBookOrderExecution
         XMLUtil.SaveAttribute(lRoot, "CumQty", CumQty)
         XMLUtil.SaveAttribute(lRoot, "CxlQty", CxlQty)
         XMLUtil.SaveAttribute(lRoot, "ExecRestatementReason", ExecRestatementReason)
+        XMLUtil.SaveAttribute(lRoot, "Side", Side)
         XMLUtil.SaveAttribute(lRoot, "ProductComplex", ProductComplex)
         XMLUtil.SaveAttribute(lRoot, "OrdStatus", OrdStatus)
         XMLUtil.SaveAttribute(lRoot, "ExecType", ExecType)
