@@ -54,6 +54,7 @@ Public Class MsgEurexETICreateStrategy
 
         ' Resetting to Nothing keeps a value set for one version from carrying over when the
         ' message is reused.
+        RelatedPx = Nothing
         MarketSegmentID = Nothing
         SecuritySubType = Nothing
         QuantityScalingFactor = Nothing
