@@ -384,6 +384,7 @@ Public Class MsgEurexETICreateStrategyResponse
         XMLUtil.SaveAttribute(oNode, "LowLimitPrice", Me.LowLimitPrice)
         XMLUtil.SaveAttribute(oNode, "HighLimitPrice", Me.HighLimitPrice)
         XMLUtil.SaveAttribute(oNode, "SecurityID", Me.SecurityID)
+        XMLUtil.SaveAttribute(oNode, "LastUpdateTime", Me.LastUpdateTime)
         XMLUtil.SaveAttribute(oNode, "SecurityResponseID", Me.SecurityResponseID)
         XMLUtil.SaveAttribute(oNode, "MarketSegmentID", Me.MarketSegmentID)
         XMLUtil.SaveAttribute(oNode, "NumberOfSecurities", Me.NumberOfSecurities)
