@@ -616,6 +616,7 @@ Partial Public Class MsgEurexETIImmediateExecutionResponse
                 Crossed = Me.ETIReadUInt8(mbBinaryReader)
                 TransactionDelayIndicator = Me.ETIReadUInt8(mbBinaryReader)
                 Dim NoFills As Nullable(Of Byte) = Me.ETIReadCounter8(mbBinaryReader)
+                Me.ETIReadPad(mbBinaryReader, 5)
                 For X As Integer = 0 To Convert.ToInt32(NoFills) - 1
                     Dim loFills As New ETIFill
                     Fills.Add(loFills)
