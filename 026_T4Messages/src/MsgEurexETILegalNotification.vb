@@ -54,7 +54,7 @@ Public Class MsgEurexETILegalNotification
 				' the cap applies.
 				If VarText IsNot Nothing Then
 					pVarTextLen = Convert.ToUInt16(VarText.Length)
-					pVarTextLen += Convert.ToUInt16(pVarTextLen Mod 8)
+					pVarTextLen += Convert.ToUInt16((8 - pVarTextLen Mod 8) Mod 8)
 					pVarTextLen = Math.Min(pVarTextLen, Convert.ToUInt16(2000))
 				End If
 				' The length goes before UserStatus and the pad, so 2 + 1 + 5 = 8 fixed bytes
@@ -73,7 +73,7 @@ Public Class MsgEurexETILegalNotification
 				Dim pVarTextLen As UInt16 = 0
 				If VarText IsNot Nothing Then
 					pVarTextLen = Convert.ToUInt16(VarText.Length)
-					pVarTextLen += Convert.ToUInt16(pVarTextLen Mod 8)
+					pVarTextLen += Convert.ToUInt16((8 - pVarTextLen Mod 8) Mod 8)
 					pVarTextLen = Math.Min(pVarTextLen, Convert.ToUInt16(2000))
 				End If
 				ETIWriteCounter16(writer, pVarTextLen)
