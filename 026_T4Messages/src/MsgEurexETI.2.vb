@@ -242,7 +242,7 @@ Public Class MsgEurexETINewOrderSingleOrMultileg
                 MatchInstCrossID = ETIReadUInt32(oReader)
                 ExpireDate = ETIReadLocalMktDate(oReader)
                 TradingSessionSubID = ETIReadUInt8(oReader)
-                SelfMatchPreventionInstruction = ETIReadUInt8(oReader)
+                SelfMatchPreventionInstruction = ETIReadUInt8(oReader).GetValueOrDefault(SelfMatchPreventionInstruction)
                 CrossMatchInstruction = ETIReadUInt8(oReader)
                 ApplSeqIndicator = ETIReadUInt8(oReader)
                 OrdType = ETIReadUInt8(oReader)

@@ -2090,12 +2090,11 @@ Public Class MsgEurexETIExtendedOrderInformation
                 ExecRestatementReason = ETIReadUInt16(eciBinaryReader)
                 PartyIDEnteringFirm = ETIReadUInt8(eciBinaryReader)
                 ' SelfMatchPreventionInstruction is a plain Byte, so the nullable result of
-                ' ETIReadUInt8 is unwrapped with .Value. If the helper returns Nothing here,
-                ' Nullable.Value throws InvalidOperationException and the parse stops at this
-                ' field with the rest unread. Only versions 121, 130, 131 and 140 overwrite the
-                ' field; every other version leaves the value it already had, 100 after
-                ' InitMessageData.
-                SelfMatchPreventionInstruction = ETIReadUInt8(eciBinaryReader).Value
+                ' ETIReadUInt8 is unwrapped here. If the helper returns Nothing, the field
+                ' keeps its current value and the rest is still read. Only versions 121, 130,
+                ' 131 and 140 overwrite the field; every other version leaves the value it
+                ' already had, 100 after InitMessageData.
+                SelfMatchPreventionInstruction = ETIReadUInt8(eciBinaryReader).GetValueOrDefault(SelfMatchPreventionInstruction)
                 ProductComplex = ETIReadUInt8(eciBinaryReader)
                 OrdStatus = ETIReadChar(eciBinaryReader)
                 ExecType = ETIReadChar(eciBinaryReader)
@@ -2198,9 +2197,9 @@ Public Class MsgEurexETIExtendedOrderInformation
                 ExecRestatementReason = ETIReadUInt16(eciBinaryReader)
                 PartyIDEnteringFirm = ETIReadUInt8(eciBinaryReader)
                 ' Version 131 takes SelfMatchPreventionInstruction from the same slot as 121, 130
-                ' and 140: after PartyIDEnteringFirm and before ProductComplex. The same .Value
-                ' unwrap applies, so a Nothing result throws instead of leaving the default.
-                SelfMatchPreventionInstruction = ETIReadUInt8(eciBinaryReader).Value
+                ' and 140: after PartyIDEnteringFirm and before ProductComplex. The same unwrap
+                ' applies, so a Nothing result keeps the current value.
+                SelfMatchPreventionInstruction = ETIReadUInt8(eciBinaryReader).GetValueOrDefault(SelfMatchPreventionInstruction)
                 ProductComplex = ETIReadUInt8(eciBinaryReader)
                 OrdStatus = ETIReadChar(eciBinaryReader)
                 ExecType = ETIReadChar(eciBinaryReader)

@@ -1245,7 +1245,7 @@ Imports System.Text
                 ApplSeqIndicator = ETIReadUInt8(binReader)
                 ' Only versions 121 and later assign SelfMatchPreventionInstruction. Older layouts
                 ' leave it at its previous value.
-                SelfMatchPreventionInstruction = ETIReadUInt8(binReader)
+                SelfMatchPreventionInstruction = ETIReadUInt8(binReader).GetValueOrDefault(SelfMatchPreventionInstruction)
                 ProductComplex = ETIReadUInt8(binReader)
                 Side = ETIReadUInt8(binReader)
                 OrdType = ETIReadUInt8(binReader)
@@ -1295,7 +1295,7 @@ Imports System.Text
                 PartyIDOrderOriginationFirm = ETIReadString(binReader, 7)
                 PartyIDBeneficiary = ETIReadString(binReader, 9)
                 ApplSeqIndicator = ETIReadUInt8(binReader)
-                SelfMatchPreventionInstruction = ETIReadUInt8(binReader)
+                SelfMatchPreventionInstruction = ETIReadUInt8(binReader).GetValueOrDefault(SelfMatchPreventionInstruction)
                 ProductComplex = ETIReadUInt8(binReader)
                 Side = ETIReadUInt8(binReader)
                 OrdType = ETIReadUInt8(binReader)
@@ -1345,7 +1345,7 @@ Imports System.Text
                 PartyIDOrderOriginationFirm = ETIReadString(binReader, 7)
                 PartyIDBeneficiary = ETIReadString(binReader, 9)
                 ApplSeqIndicator = ETIReadUInt8(binReader)
-                SelfMatchPreventionInstruction = ETIReadUInt8(binReader)
+                SelfMatchPreventionInstruction = ETIReadUInt8(binReader).GetValueOrDefault(SelfMatchPreventionInstruction)
                 CrossMatchInstruction = ETIReadUInt8(binReader)
                 ProductComplex = ETIReadUInt8(binReader)
                 Side = ETIReadUInt8(binReader)

@@ -1221,10 +1221,9 @@ Public Class MsgEurexETINewOrderSingle : Inherits MsgEurexETIBase
         MarketSegmentID = ETIReadInt32(oReader)
         MatchInstCrossID = ETIReadUInt32(oReader)
         ' SelfMatchPreventionInstruction is a plain Byte, so the nullable result of ETIReadUInt8
-        ' is unwrapped with .Value. If the reader returns Nothing for this byte, .Value throws
-        ' InvalidOperationException. Parsing then stops here, and every field after it keeps its
-        ' earlier value.
-        SelfMatchPreventionInstruction = ETIReadUInt8(oReader).Value
+        ' is unwrapped here. If the reader returns Nothing for this byte, the field keeps its
+        ' current value and every field after it is still parsed.
+        SelfMatchPreventionInstruction = ETIReadUInt8(oReader).GetValueOrDefault(SelfMatchPreventionInstruction)
         PartyIDTakeUpTradingFirm = ETIReadString(oReader, 5)
         PartyIDOrderOriginationFirm = ETIReadString(oReader, 7)
         PartyIDBeneficiary = ETIReadString(oReader, 9)
@@ -1272,9 +1271,9 @@ Public Class MsgEurexETINewOrderSingle : Inherits MsgEurexETIBase
         ExpireDate = ETIReadLocalMktDate(oReader)
         MarketSegmentID = ETIReadInt32(oReader)
         MatchInstCrossID = ETIReadUInt32(oReader)
-        ' Same unwrap as in 121/130. A Nothing from the reader throws here instead of being
-        ' stored, because the target field cannot hold Nothing.
-        SelfMatchPreventionInstruction = ETIReadUInt8(oReader).Value
+        ' Same unwrap as in 121/130. A Nothing from the reader keeps the current value here
+        ' instead of being stored, because the target field cannot hold Nothing.
+        SelfMatchPreventionInstruction = ETIReadUInt8(oReader).GetValueOrDefault(SelfMatchPreventionInstruction)
         PartyIDTakeUpTradingFirm = ETIReadString(oReader, 5)
         PartyIDOrderOriginationFirm = ETIReadString(oReader, 7)
         PartyIDBeneficiary = ETIReadString(oReader, 9)
@@ -1323,8 +1322,8 @@ Public Class MsgEurexETINewOrderSingle : Inherits MsgEurexETIBase
         MarketSegmentID = ETIReadInt32(oReader)
         MatchInstCrossID = ETIReadUInt32(oReader)
         ' Same unwrap as the other versions that carry this byte. CrossMatchInstruction below
-        ' stays nullable, so only this slot can throw on a Nothing read.
-        SelfMatchPreventionInstruction = ETIReadUInt8(oReader).Value
+        ' stays nullable, so only this slot keeps its current value on a Nothing read.
+        SelfMatchPreventionInstruction = ETIReadUInt8(oReader).GetValueOrDefault(SelfMatchPreventionInstruction)
         ' Only version 140 reads CrossMatchInstruction. In every other version it keeps its prior
         ' value.
         CrossMatchInstruction = ETIReadUInt8(oReader)

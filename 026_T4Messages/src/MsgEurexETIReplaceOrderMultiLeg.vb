@@ -1442,11 +1442,10 @@ Public Class MsgEurexETIReplaceOrderMultiLeg
                 Me.PartyIDOrderOriginationFirm = Me.ETIReadString(loReader, 7)
                 Me.PartyIDBeneficiary = Me.ETIReadString(loReader, 9)
                 Me.ApplSeqIndicator = Me.ETIReadUInt8(loReader)
-                ' The target is a plain Byte, so the read result is converted explicitly as
+                ' The target is a plain Byte, so the read result is unwrapped explicitly as
                 ' Option Strict requires. If the reader returns a Nullable without a value,
-                ' this conversion throws an InvalidOperationException instead of storing
-                ' Nothing.
-                Me.SelfMatchPreventionInstruction = CType(Me.ETIReadUInt8(loReader), Byte)
+                ' the field keeps its current value instead of storing Nothing.
+                Me.SelfMatchPreventionInstruction = Me.ETIReadUInt8(loReader).GetValueOrDefault(Me.SelfMatchPreventionInstruction)
                 Me.ProductComplex = Me.ETIReadUInt8(loReader)
                 Me.Side = Me.ETIReadUInt8(loReader)
                 Me.OrdType = Me.ETIReadUInt8(loReader)
@@ -1504,9 +1503,9 @@ Public Class MsgEurexETIReplaceOrderMultiLeg
                 Me.PartyIDOrderOriginationFirm = Me.ETIReadString(loReader, 7)
                 Me.PartyIDBeneficiary = Me.ETIReadString(loReader, 9)
                 Me.ApplSeqIndicator = Me.ETIReadUInt8(loReader)
-                ' Same explicit conversion as in the 121/130 Case. A Nullable without a value
-                ' throws here rather than leaving the field unset.
-                Me.SelfMatchPreventionInstruction = CType(Me.ETIReadUInt8(loReader), Byte)
+                ' Same unwrap as in the 121/130 Case. A Nullable without a value keeps the
+                ' field's current value here.
+                Me.SelfMatchPreventionInstruction = Me.ETIReadUInt8(loReader).GetValueOrDefault(Me.SelfMatchPreventionInstruction)
                 Me.ProductComplex = Me.ETIReadUInt8(loReader)
                 Me.Side = Me.ETIReadUInt8(loReader)
                 Me.OrdType = Me.ETIReadUInt8(loReader)
@@ -1562,9 +1561,9 @@ Public Class MsgEurexETIReplaceOrderMultiLeg
                 Me.PartyIDOrderOriginationFirm = Me.ETIReadString(loReader, 7)
                 Me.PartyIDBeneficiary = Me.ETIReadString(loReader, 9)
                 Me.ApplSeqIndicator = Me.ETIReadUInt8(loReader)
-                ' Same explicit conversion as in the 121/130 Case. CrossMatchInstruction, read
+                ' Same unwrap as in the 121/130 Case. CrossMatchInstruction, read
                 ' next, stays nullable.
-                Me.SelfMatchPreventionInstruction = CType(Me.ETIReadUInt8(loReader), Byte)
+                Me.SelfMatchPreventionInstruction = Me.ETIReadUInt8(loReader).GetValueOrDefault(Me.SelfMatchPreventionInstruction)
                 Me.CrossMatchInstruction = Me.ETIReadUInt8(loReader)
                 Me.ProductComplex = Me.ETIReadUInt8(loReader)
                 Me.Side = Me.ETIReadUInt8(loReader)

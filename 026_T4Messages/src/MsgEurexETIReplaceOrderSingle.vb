@@ -1290,10 +1290,10 @@ Public Class MsgEurexETIReplaceOrderSingle
                 MatchInstCrossID = ETIReadUInt32(loBinaryReader)                  ' 4 bytes, Required
                 TargetPartyIDSessionID = ETIReadUInt32(loBinaryReader)            ' 4 bytes, Required
                 ' SelfMatchPreventionInstruction is a plain Byte, so the Nullable(Of Byte) that
-                ' ETIReadUInt8 returns is unwrapped here. If that read yields no value, .Value
-                ' raises InvalidOperationException and the fields after this one are not parsed.
+                ' ETIReadUInt8 returns is unwrapped here. If that read yields no value, the field
+                ' keeps its current value and the fields after this one are still parsed.
                 ' The other optional bytes simply hold Nothing in that case.
-                SelfMatchPreventionInstruction = ETIReadUInt8(loBinaryReader).Value ' 1 bytes, Optional
+                SelfMatchPreventionInstruction = ETIReadUInt8(loBinaryReader).GetValueOrDefault(SelfMatchPreventionInstruction) ' 1 bytes, Optional
                 PartyIDTakeUpTradingFirm = ETIReadString(loBinaryReader, 5)       ' 5 bytes, Optional
                 PartyIDOrderOriginationFirm = ETIReadString(loBinaryReader, 7)    ' 7 bytes, Optional
                 PartyIDBeneficiary = ETIReadString(loBinaryReader, 9)             ' 9 bytes, Optional
@@ -1343,9 +1343,9 @@ Public Class MsgEurexETIReplaceOrderSingle
                 MarketSegmentID = ETIReadInt32(loBinaryReader)                    ' 4 bytes, Optional
                 MatchInstCrossID = ETIReadUInt32(loBinaryReader)                  ' 4 bytes, Required
                 TargetPartyIDSessionID = ETIReadUInt32(loBinaryReader)            ' 4 bytes, Required
-                ' This is the same unwrap as in the 121/130 layout. A read with no value throws
-                ' here instead of leaving Nothing, because the field's type cannot hold Nothing.
-                SelfMatchPreventionInstruction = ETIReadUInt8(loBinaryReader).Value ' 1 bytes, Optional
+                ' This is the same unwrap as in the 121/130 layout. A read with no value keeps the
+                ' current value here instead of leaving Nothing, because the field's type cannot hold Nothing.
+                SelfMatchPreventionInstruction = ETIReadUInt8(loBinaryReader).GetValueOrDefault(SelfMatchPreventionInstruction) ' 1 bytes, Optional
                 PartyIDTakeUpTradingFirm = ETIReadString(loBinaryReader, 5)       ' 5 bytes, Optional
                 PartyIDOrderOriginationFirm = ETIReadString(loBinaryReader, 7)    ' 7 bytes, Optional
                 PartyIDBeneficiary = ETIReadString(loBinaryReader, 9)             ' 9 bytes, Optional
@@ -1398,7 +1398,7 @@ Public Class MsgEurexETIReplaceOrderSingle
                 ' This is the same unwrap as in the earlier layouts that carry this byte.
                 ' CrossMatchInstruction on the next line stays nullable and is assigned the read
                 ' result as is.
-                SelfMatchPreventionInstruction = ETIReadUInt8(loBinaryReader).Value ' 1 bytes, Optional
+                SelfMatchPreventionInstruction = ETIReadUInt8(loBinaryReader).GetValueOrDefault(SelfMatchPreventionInstruction) ' 1 bytes, Optional
                 ' This field is read only for version 140. In every other layout it keeps its
                 ' earlier value, which is Nothing after InitMessageData.
                 CrossMatchInstruction = ETIReadUInt8(loBinaryReader)              ' 1 bytes, Optional
