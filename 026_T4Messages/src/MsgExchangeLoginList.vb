@@ -105,6 +105,7 @@ Public Class MsgExchangeLoginList
 
     loXMLDoc.AppendChild(loRoot)
 
+    XMLUtil.SaveAttribute(loRoot, "ExchangeDriverID", ExchangeDriverID)
     XMLUtil.SaveAttribute(loRoot, "ExchangePrefix", ExchangePrefix)
     XMLUtil.SaveAttribute(loRoot, "Success", Success.ToString)
     XMLUtil.SaveAttribute(loRoot, "Count", moHash.Count.ToString)
