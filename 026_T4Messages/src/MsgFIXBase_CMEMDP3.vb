@@ -451,6 +451,8 @@ Public Class MsgFIXMarketDataIncremental_CMEMDP3
                     ElseIf LastGroupTag = 37705 Then
                         OrderIDEntries.GetActive(piTag).OrderUpdateAction = StringToDecimal(psValue)
                     End If
+                Case 37719
+                    MDEntries.GetActive(piTag).TradeableSize = StringToDecimal(psValue)
                 Case Else
                     Return False
             End Select
