@@ -696,8 +696,8 @@ Public Class MsgFIXCancelReplace
                 AddTag(sMessage, "77", PositionEffect, true)
                 AddTag(sMessage, "203", CoveredOrUncovered, true)
                 AddTag(sMessage, "204", CustomerOrFirm, true)
-                AddTag(sMessage, "439", ClearingAccount, true)
-                AddTag(sMessage, "440", ClearingFirm, true)
+                AddTag(sMessage, "439", ClearingFirm, true)
+                AddTag(sMessage, "440", ClearingAccount, true)
                 AddTag(sMessage, "114", LocateReqd, true)
                 AddTag(sMessage, "159", AccruedInterestAmt, true)
                 AddTag(sMessage, "1029", CustDirectedOrder, true)
@@ -825,7 +825,6 @@ Public Class MsgFIXCancelReplace
                 AddTag(sMessage, "58", Text, true)
                 AddTag(sMessage, "60", TransactTime)
                 AddTag(sMessage, "77", OpenClose, true)
-                AddTag(sMessage, "107", SecurityDesc, true)
                 AddTag(sMessage, "204", CustomerOrFirm, true)
                 AddTag(sMessage, "1028", ManualOrderIndicator, true)
                 ' The T4 branch is the only one that writes TrailingDelta and ActivationValue.
