@@ -77,7 +77,7 @@ Public Class MsgChangePassword
     ''' without the credentials.
     ''' </summary>
     Public Overrides Function GetScrubbedBytes(pbData() As Byte) As Byte()
-        Dim cp As MsgChangePassword = GetMessageFromMessageType(MessageType, MessageVersion, Bytes)
+        Dim cp As MsgChangePassword = GetMessageFromMessageType(MessageType, MessageVersion, pbData)
 
         If Not String.IsNullOrWhiteSpace(cp.Password) Then
             cp.Password = "***"

@@ -550,7 +550,7 @@ Public Class MsgFIXLogin
     ''' stays blank and LME still writes RawDataLength 0.
     ''' </summary>
     Public Overrides Function GetScrubbedBytes(pbData() As Byte) As Byte()
-        Dim oMsg As MsgFIXLogin = CType(Message.GetMessageFromMessageType(MessageType, MessageVersion, Bytes), MsgFIXLogin)
+        Dim oMsg As MsgFIXLogin = CType(Message.GetMessageFromMessageType(MessageType, MessageVersion, pbData), MsgFIXLogin)
 
         If Not String.IsNullOrWhiteSpace(oMsg.Password) Then oMsg.Password = "***"
         If Not String.IsNullOrWhiteSpace(oMsg.NewPassword) Then oMsg.NewPassword = "***"

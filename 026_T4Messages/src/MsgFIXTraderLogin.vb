@@ -142,12 +142,12 @@ Public Class MsgFIXTraderLogin
    End Function
 
    ''' <summary>
-   ''' Rebuilds a separate message of the same type and version from this message's Bytes. It
+   ''' Rebuilds a separate message of the same type and version from pbData. It
    ''' masks the copy and returns the copy's bytes, so this instance keeps its real Password and
    ''' RawData.
    ''' </summary>
    Public Overrides Function GetScrubbedBytes(ByVal pbData As Byte()) As Byte()
-      Dim lmessage As MsgFIXTraderLogin = DirectCast(Message.GetMessageFromMessageType(MessageType, MessageVersion, Bytes), MsgFIXTraderLogin)
+      Dim lmessage As MsgFIXTraderLogin = DirectCast(Message.GetMessageFromMessageType(MessageType, MessageVersion, pbData), MsgFIXTraderLogin)
 
       ' Blank or whitespace-only values are left unchanged, so an absent password stays absent
       ' instead of turning into "***".

@@ -300,13 +300,13 @@ Public Class MsgLogin : Inherits Message
     End Function
 
     ''' <summary>
-    ''' Returns the bytes of a copy rebuilt from Me.Bytes, with the passwords and license replaced
+    ''' Returns the bytes of a copy rebuilt from pbData, with the passwords and license replaced
     ''' by "***". The masks are applied to msgMe, not to Me's fields.
     ''' </summary>
     Public Overrides Function GetScrubbedBytes(ByVal pbData() As Byte) As Byte()
         'scrub passwords and licenses
 
-        Dim msgMe As MsgLogin = CType(Message.GetMessageFromMessageType(Me.MessageType, Me.MessageVersion, Me.Bytes), MsgLogin)
+        Dim msgMe As MsgLogin = CType(Message.GetMessageFromMessageType(Me.MessageType, Me.MessageVersion, pbData), MsgLogin)
         ' Blank or whitespace-only values are left as they are, so an absent password still reads
         ' as absent in the scrubbed bytes.
         If Not String.IsNullOrWhiteSpace(msgMe.Password) Then msgMe.Password = "***"

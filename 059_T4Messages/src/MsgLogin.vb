@@ -274,9 +274,9 @@ Public Class MsgLogin
     ''' </summary>
     Public Overrides Function GetScrubbedBytes(pbData() As Byte) As Byte()
         Dim loginMsg As Messages.MsgLogin = Nothing
-        ' Rebuilds a login message from this message's own type, version and Bytes. CType throws
+        ' Rebuilds a login message from pbData with this message's own type and version. CType throws
         ' if the factory returns any other type.
-        loginMsg = CType(Messages.Message.GetMessageFromMessageType(MessageType, Me.MessageVersion, Bytes), Messages.MsgLogin)
+        loginMsg = CType(Messages.Message.GetMessageFromMessageType(MessageType, Me.MessageVersion, pbData), Messages.MsgLogin)
 
         If Not String.IsNullOrWhiteSpace(loginMsg.Password) Then
             loginMsg.Password = "***"
