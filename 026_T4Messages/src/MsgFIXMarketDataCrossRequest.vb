@@ -134,6 +134,7 @@ Public Class MsgFIXMarketDataCrossRequest
         XMLUtil.SaveAttribute(lXMLMsgType, "Price", Price, False)
         XMLUtil.SaveAttribute(lXMLMsgType, "TransactTime", TransactTime, False)
         XMLUtil.SaveAttribute(lXMLMsgType, "RegulatoryText", RegulatoryText, False)
+        XMLUtil.SaveAttribute(lXMLMsgType, "CrossRequestType", CrossRequestType, False)
 
         ' Each side writes its own XML under the message element.
         For Each loRequestEntry As FIXSide In Sides
