@@ -143,7 +143,7 @@ Public Class MsgFIXMarketDataReport
                 MDReportEvent = psValue
             Case 60
                 TransactTime = psValue
-            Case 2537
+            Case 2537, 28825
                 TotNoMarketSegments = psValue
             Case 2538
                 TotNoInstruments = psValue
