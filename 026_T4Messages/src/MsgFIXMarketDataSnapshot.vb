@@ -599,7 +599,13 @@ Public Class MsgFIXMarketDataSnapshot
             Case 911
                 TotNumReports = psValue
             Case 1021
-                MDBookType = psValue
+                ' Before the entry group (the CME layout, other feeds) 1021 is the message's book
+                ' type; inside it (the Eurex layouts) it belongs to the current entry.
+                If MDEntries.Count = 0 Then
+                    MDBookType = psValue
+                Else
+                    MDEntries.GetActive(piTag).MDBookType = psValue
+                End If
             Case 48
                 SecurityID = psValue
             Case 22
@@ -613,7 +619,14 @@ Public Class MsgFIXMarketDataSnapshot
             Case 1143
                 MaxPriceVariation = psValue
             Case 75
-                TradeDate = psValue
+                ' The T4 and LME layouts carry 75 in each entry; other feeds carry it at
+                ' message level.
+                Select Case CType(MessageVersion, FIXUtil.FixMessageVersion)
+                    Case FIXUtil.FixMessageVersion.T4, FIXUtil.FixMessageVersion.LME
+                        MDEntries.GetActive(piTag).TradeDate = psValue
+                    Case Else
+                        TradeDate = psValue
+                End Select
             Case 60
                 TransactTime = psValue
             Case 269
