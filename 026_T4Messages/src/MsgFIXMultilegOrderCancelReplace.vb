@@ -439,6 +439,10 @@ Public Class MsgFIXMultilegOrderCancelReplace
 				Case 524
 				' The nested party is reached through the leg that GetActive returns for this tag.
 				Legs.GetActive(piTag).NestedParties.GetActive(piTag).PartyID = psValue
+				Case 525
+				Legs.GetActive(piTag).NestedParties.GetActive(piTag).PartyIDSource = psValue
+				Case 538
+				Legs.GetActive(piTag).NestedParties.GetActive(piTag).PartyRole = psValue
 				Case 654
 				Legs.GetActive(piTag).LegRefID = psValue
 				Case 566
@@ -467,6 +471,7 @@ Public Class MsgFIXMultilegOrderCancelReplace
         objDoc.AppendChild(objMsgNode)
         SaveBaseAttributes(objMsgNode)
 		XMLUtil.SaveAttribute(objMsgNode, "OrderID", OrderID, False)
+		XMLUtil.SaveAttribute(objMsgNode, "OrigClOrdID", OrigClOrdID, False)
 		XMLUtil.SaveAttribute(objMsgNode, "ClOrdID", ClOrdID, False)
 		XMLUtil.SaveAttribute(objMsgNode, "Account", Account, False)
 		XMLUtil.SaveAttribute(objMsgNode, "SettlmntTyp", SettlmntTyp, False)
