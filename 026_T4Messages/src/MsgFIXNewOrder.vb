@@ -923,7 +923,6 @@ Public Class MsgFIXNewOrder
 				AddTag(sb, "58", Text, True)
 				AddTag(sb, "60", TransactTime)
 				AddTag(sb, "77", OpenClose, True)
-				AddTag(sb, "107", SecurityDesc, True)
 				AddTag(sb, "204", CustomerOrFirm, True)
 				AddTag(sb, "1028", ManualOrderIndicator, True)
 				AddTag(sb, "10100", TrailingDelta, True)
