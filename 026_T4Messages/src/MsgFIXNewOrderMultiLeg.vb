@@ -337,9 +337,11 @@ Public Class MsgFIXNewOrderMultiLeg
                 Case 564 : Legs.GetActive(piTag).LegPositionEffect = psValue
                 Case 565 : Legs.GetActive(piTag).LegCoveredOrUncovered = psValue
 
-                ' Only the nested party ID is read back. It goes to the nested party list of the
-                ' leg returned by GetActive.
+                ' Nested party ID, source and role are read back. They go to the nested party list
+                ' of the leg returned by GetActive.
                 Case 524 : Legs.GetActive(piTag).NestedParties.GetActive(piTag).PartyID = psValue
+                Case 525 : Legs.GetActive(piTag).NestedParties.GetActive(piTag).PartyIDSource = psValue
+                Case 538 : Legs.GetActive(piTag).NestedParties.GetActive(piTag).PartyRole = psValue
 
                 Case 654 : Legs.GetActive(piTag).LegRefID = psValue
                 Case 566 : Legs.GetActive(piTag).LegPrice = psValue
