@@ -82,7 +82,7 @@ Public MustInherit Class MsgFIXRoot
                     ' A piece without "=" or with a non-numeric tag throws here or in
                     ' Convert.ToInt32. The Catch traces and rethrows, so one bad field fails
                     ' the whole message.
-                    vasPair = vsData.Split("="c)
+                    vasPair = vsData.Split(New Char() {"="c}, 2)
 
                     Call ProcessTagValue(Convert.ToInt32(vasPair(0)), vasPair(1))
                 End If

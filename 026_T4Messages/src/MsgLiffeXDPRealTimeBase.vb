@@ -74,7 +74,7 @@ Public MustInherit Class MsgLiffeXDPRealTimeBase
             If Fields(liLoop) <> "" Then
                 ' Each non-empty field must hold "=" and a numeric tag; otherwise Field(1) or
                 ' Convert.ToInt32 throws.
-                Field = Fields(liLoop).Split("="c)
+                Field = Fields(liLoop).Split(New Char() {"="c}, 2)
                 Call ProcessTagValue(Convert.ToInt32(Field(0)), Field(1))
             End If
         Next
