@@ -49,6 +49,7 @@ Public Class MsgFIXSecurityMassStateChange
 		MarketSegmentID = ""
 		InstrumentScopeProductComplex = ""
 		SecurityMassTradingStatus = ""
+		MassMarketCondition = ""
 		FastMarketIndicator = ""
 		TransactTime = ""
 		SecurityMassTradingEvent = ""
@@ -284,6 +285,9 @@ Public Class MsgFIXSecurityMassStateChange
 		XMLUtil.SaveAttribute(loNode, "FastMarketIndicator", FastMarketIndicator, False)
 		XMLUtil.SaveAttribute(loNode, "TransactTime", TransactTime, False)
 		XMLUtil.SaveAttribute(loNode, "SecurityMassTradingEvent", SecurityMassTradingEvent, False)
+		XMLUtil.SaveAttribute(loNode, "SecurityMassStatus", SecurityMassStatus, False)
+		XMLUtil.SaveAttribute(loNode, "MassSoldOutIndicator", MassSoldOutIndicator, False)
+		XMLUtil.SaveAttribute(loNode, "TESSecurityMassStatus", TESSecurityMassStatus, False)
 		
 		For Each loObj As FIXSymbol In Me.Symbols
 			loObj.AddMessageXML(loNode)
