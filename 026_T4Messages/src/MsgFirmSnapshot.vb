@@ -382,6 +382,7 @@ Public Class MsgFirmSnapshot
       Dim loExchange As New ClearingExchange
       loExchange.ClearingExchange = ReadShortString(loReader)
       loExchange.Enabled = ReadBoolean(loReader)
+      loExchange.Changed = False
       ' If a name repeats, the later entry replaces the earlier one.
       ClearingExchanges(loExchange.ClearingExchange) = loExchange
 
@@ -438,6 +439,7 @@ Public Class MsgFirmSnapshot
     ' repeats, the last contract wins.
     Contracts = New Dictionary(Of String, Contract)
     For Each loMessage In loMessages
+      loMessage.Changed = False
       Contracts(loMessage.Key) = loMessage
     Next
 
@@ -527,6 +529,7 @@ Public Class MsgFirmSnapshot
       loContract.MemberFee = poMessage.MemberFee
       loContract.StrategyMargin = poMessage.StrategyMargin
       ' A new contract always counts as a change.
+      loContract.Changed = False
       Me.Contracts(loContract.Key) = loContract
       lbChanged = True
     End If
@@ -552,6 +555,7 @@ Public Class MsgFirmSnapshot
       loExchange = New ClearingExchange
       loExchange.ClearingExchange = poMessage.ClearingExchange
       loExchange.Enabled = poMessage.Enabled
+      loExchange.Changed = False
       Me.ClearingExchanges(poMessage.ClearingExchange) = loExchange
       lbChanged = True
     End If
