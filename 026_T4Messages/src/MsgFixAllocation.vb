@@ -244,22 +244,25 @@ Public Class MsgFixAllocation
     XMLUtil.SaveAttribute(oRootNode, "MiFIDID", Me.MiFIDID, False)
 
     For Each oOrder As Order In Me.Orders
-      XMLUtil.SaveAttribute(oRootNode, "ClOrdID", oOrder.ClOrdID, False)
-      XMLUtil.SaveAttribute(oRootNode, "OrderID", oOrder.OrderID, False)
-      XMLUtil.SaveAttribute(oRootNode, "ListID", oOrder.ListID, False)
-      XMLUtil.SaveAttribute(oRootNode, "ClientID", oOrder.ClientID, False)
-      XMLUtil.SaveAttribute(oRootNode, "OriginatorUserID", oOrder.OriginatorUserID, False)
+      Dim oOrderNode As XmlNode = oRootNode.AppendChild(oDoc.CreateNode(XmlNodeType.Element, "Order", ""))
+      XMLUtil.SaveAttribute(oOrderNode, "ClOrdID", oOrder.ClOrdID, False)
+      XMLUtil.SaveAttribute(oOrderNode, "OrderID", oOrder.OrderID, False)
+      XMLUtil.SaveAttribute(oOrderNode, "ListID", oOrder.ListID, False)
+      XMLUtil.SaveAttribute(oOrderNode, "ClientID", oOrder.ClientID, False)
+      XMLUtil.SaveAttribute(oOrderNode, "OriginatorUserID", oOrder.OriginatorUserID, False)
     Next
 
     For Each x As Exec In Me.Execs
-      XMLUtil.SaveAttribute(oRootNode, "LastShares", x.LastShares, False)
-      XMLUtil.SaveAttribute(oRootNode, "ExecID", x.ExecID, False)
-      XMLUtil.SaveAttribute(oRootNode, "LastPx", x.LastPx, False)
+      Dim oExecNode As XmlNode = oRootNode.AppendChild(oDoc.CreateNode(XmlNodeType.Element, "Exec", ""))
+      XMLUtil.SaveAttribute(oExecNode, "LastShares", x.LastShares, False)
+      XMLUtil.SaveAttribute(oExecNode, "ExecID", x.ExecID, False)
+      XMLUtil.SaveAttribute(oExecNode, "LastPx", x.LastPx, False)
     Next
 
     For Each oAlloc As Alloc In Me.Allocs
-      XMLUtil.SaveAttribute(oRootNode, "AllocAccount", oAlloc.AllocAccount, False)
-      XMLUtil.SaveAttribute(oRootNode, "AllocShares", oAlloc.AllocShares, False)
+      Dim oAllocNode As XmlNode = oRootNode.AppendChild(oDoc.CreateNode(XmlNodeType.Element, "Alloc", ""))
+      XMLUtil.SaveAttribute(oAllocNode, "AllocAccount", oAlloc.AllocAccount, False)
+      XMLUtil.SaveAttribute(oAllocNode, "AllocShares", oAlloc.AllocShares, False)
     Next
 
     Return oRootNode.OuterXml
