@@ -391,6 +391,8 @@ Public Class MsgFIXQuoteAcknowledgment
 				' goes to the message-level list.
 				Case 1747
 					QuoteEntries.GetActive(piTag).BidQuoteID = psValue
+				Case 1748
+					QuoteEntries.GetActive(piTag).OfferQuoteID = psValue
 				Case 20020
 					QuoteEntries.GetActive(piTag).EMM = psValue
 				Case 9934
