@@ -7,7 +7,7 @@ Imports System.IO
 Public Class MsgICEImpactAddPriceLevel
     Inherits MsgICEImpactMarketMessage
     Public Sub New()
-        MyBase.New(MessageType.ICEImpactAddPriceLevel, MessageCategory.Misc)
+        MyBase.New(MessageType.ICEImpactAddPriceLevel, MessageCategory.Depth)
     End Sub
     Public Sub New(piMessageVersion As Short, pbData As Byte())
         MyBase.New(MessageType.ICEImpactAddPriceLevel, MessageCategory.Depth, piMessageVersion, pbData)
