@@ -36,6 +36,8 @@ Public Class MsgICEImpactLoginResponse
         ' ToArray(GetType(String)) throws InvalidCastException if any element is not a String. The
         ' joined list goes into a single 300-byte field.
         MsgICEImpactMessageBase.EncodeStringValue(String.Join(",", DirectCast(Me.MarketTypesPermissioned.ToArray(GetType(String)), String())), 300, w)
+        ' The unallowed market types field follows and is written empty.
+        MsgICEImpactMessageBase.EncodeStringValue("", 300, w)
 
         Return memStream.ToArray()
     End Function
@@ -49,8 +51,8 @@ Public Class MsgICEImpactLoginResponse
             Me.Code = MsgICEImpactMessageBase.ReadICEStringValue(reader, 1)
             Me.Text = MsgICEImpactMessageBase.ReadICEStringValue(reader, 120)
 
-            ' Two 300-byte lists are read and both are appended to MarketTypesPermissioned. The
-            ' list keeps no marker of which one an entry came from.
+            ' Two 300-byte lists are read; only the first (allowed) list is appended to
+            ' MarketTypesPermissioned.
             Dim allowedMarketsRaw As String = MsgICEImpactMessageBase.ReadICEStringValue(reader, 300)
             Dim unallowedMarketsRaw As String = MsgICEImpactMessageBase.ReadICEStringValue(reader, 300)
 
@@ -58,7 +60,6 @@ Public Class MsgICEImpactLoginResponse
             ' Splitting an empty string yields one empty entry, which shows up in the XML as an
             ' empty id.
             Me.MarketTypesPermissioned.AddRange(allowedMarketsRaw.Split(","c))
-            Me.MarketTypesPermissioned.AddRange(unallowedMarketsRaw.Split(","c))
 
         End Using
 
