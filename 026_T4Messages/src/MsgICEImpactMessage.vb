@@ -60,7 +60,7 @@ Public Class MsgICEImpactFuturesStrategyDefinition
             ' The reader seeks to the position of this length byte plus its value, so the
             ' value decides where the next leg starts. Change it together with the leg fields
             ' below.
-            EncodeByteValue(42, BW)
+            EncodeByteValue(26, BW)
             EncodeIntegerValue(Leg.LegMarketID, BW)
             EncodeShortValue(Leg.LegRatio, BW)
             EncodeStringValue(Leg.LegSide, 1, BW)
@@ -111,7 +111,7 @@ Public Class MsgICEImpactFuturesStrategyDefinition
         EncodeStringValue(IfNull(UnderlyingISIN, ""), 12, BW)
         EncodeStringValue(IfNull(TestMarketIndicator, ""), 1, BW)
         ' CByte raises OverflowException when there are more than 255 block details.
-        EncodeShortValue(CByte(BlockDetails.Count), BW)
+        EncodeByteValue(CByte(BlockDetails.Count), BW)
 
         For Each bd As IceBlockDetail In BlockDetails
             ' The parser reads this block length but never seeks by it. Block detail fields
