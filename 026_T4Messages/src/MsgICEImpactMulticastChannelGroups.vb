@@ -189,14 +189,14 @@ Public Class MsgICEImpactMulticastChannelGroups
                 XMLUtil.SaveAttribute(lonodRow, "MarketTypeID", mkt)
             Next
 
-            ' The mappings are message-wide but are written under every channel group. When
-            ' there are no channel groups, they do not appear in the XML.
-            For Each mt As MarketType In MarketTypeMappings
-                Dim lonodRow As Xml.XmlNode = lonodClass.CreateNode(Xml.XmlNodeType.Element, "MarketTypeMapping", "")
-                lonodChannelGroup.AppendChild(lonodRow)
-                XMLUtil.SaveAttribute(lonodRow, "MarketTypeID", mt.MarketTypeId)
-                XMLUtil.SaveAttribute(lonodRow, "MarketTypeName", mt.MarketTypeName)
-            Next
+        Next
+
+        ' The mappings are message-wide, so they are written once under the root.
+        For Each mt As MarketType In MarketTypeMappings
+            Dim lonodRow As Xml.XmlNode = lonodClass.CreateNode(Xml.XmlNodeType.Element, "MarketTypeMapping", "")
+            lonodRoot.AppendChild(lonodRow)
+            XMLUtil.SaveAttribute(lonodRow, "MarketTypeID", mt.MarketTypeId)
+            XMLUtil.SaveAttribute(lonodRow, "MarketTypeName", mt.MarketTypeName)
         Next
 
         Return lonodRoot.OuterXml
