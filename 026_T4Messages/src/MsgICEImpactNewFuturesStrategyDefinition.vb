@@ -66,7 +66,7 @@ Public Class MsgICEImpactNewFuturesStrategyDefinition
         ' second group can start at index 127 without repeating or skipping a leg.
         For li_index As Integer = 0 To Math.Min(127, Legs.Count) - 1
             Dim leg As StrategyLeg = Legs(li_index)
-            EncodeByteValue(8, writer)
+            EncodeByteValue(26, writer)
             EncodeIntegerValue(leg.LegMarketID, writer)
             EncodeShortValue(leg.LegRatio, writer)
             EncodeStringValue(leg.LegSide, 1, writer)
@@ -126,11 +126,11 @@ Public Class MsgICEImpactNewFuturesStrategyDefinition
         ' Legs beyond the first 127 go after OverrideBlockMin, preceded by a 16-bit count of the
         ' extra legs. For example, 200 legs write 127 here in the byte count and 73 in this short,
         ' then legs 127 to 199.
+        EncodeShortValue(CShort(Math.Max(0, Legs.Count - 127)), writer)
         If Legs.Count > 127 Then
-            EncodeShortValue(CShort(Legs.Count - 127), writer)
             For li_index As Integer = 127 To Legs.Count - 1
                 Dim leg As StrategyLeg = Legs(li_index)
-                EncodeByteValue(8, writer)
+                EncodeByteValue(26, writer)
                 EncodeIntegerValue(leg.LegMarketID, writer)
                 EncodeShortValue(leg.LegRatio, writer)
                 EncodeStringValue(leg.LegSide, 1, writer)
@@ -238,7 +238,7 @@ Public Class MsgICEImpactNewFuturesStrategyDefinition
 
             ' The second leg group is read after the optional fields and adds to the same Legs
             ' list, so leg order is the first group followed by the second.
-            Dim liLegCountB As Short = ReadICEShortValue(Reader)
+            Dim liLegCountB As Short = TryReadICEShortValue(Reader, 0)
             For li_index As Integer = 1 To liLegCountB
                 Dim ll_StartPos As Long = Reader.BaseStream.Position
                 Dim lb_length As Integer = ReadICEByteValue(Reader)
