@@ -74,6 +74,7 @@ Public Class MsgICEImpactNewOptionStrategyDefinition
             MsgICEImpactMessageBase.EncodeIntegerValue(objCurrentLeg.LegRatioPriceDenominator, binarywriter)
         Next
 
+        MsgICEImpactMessageBase.EncodeByteValue(CByte(Me.HedgeLegs.Count), binarywriter)
         For Each objCurrentHedgeLeg In Me.HedgeLegs
             MsgICEImpactMessageBase.EncodeByteValue(MsgICEImpactStrategyDefinitionBase.HedgeDefinition.HedgeBodyLen, binarywriter)
             MsgICEImpactMessageBase.EncodeIntegerValue(objCurrentHedgeLeg.HedgeMarketID, binarywriter)
@@ -111,17 +112,17 @@ Public Class MsgICEImpactNewOptionStrategyDefinition
 
         ' Legs past index 126 are written here, after OverrideBlockMin, with a short count. They
         ' keep their order, so parsing appends them after the first 127 and Legs comes back in the
-        ' same sequence.
+        ' same sequence. The count is always written, as 0 when there are 127 legs or fewer.
+        ' CShort raises OverflowException under VB's default overflow checks once there are
+        ' more than 32,894 legs (32,767 + 127).
+        MsgICEImpactMessageBase.EncodeShortValue(CShort(Math.Max(0, Me.Legs.Count - 127)), binarywriter)
         If Me.Legs.Count > 127 Then
-            ' CShort raises OverflowException under VB's default overflow checks once there are
-            ' more than 32,894 legs (32,767 + 127).
-            MsgICEImpactMessageBase.EncodeShortValue(CShort(Me.Legs.Count - 127), binarywriter)
             For iLegIndex = 127 To Me.Legs.Count - 1
                 Dim objCurrentLeg As MsgICEImpactStrategyDefinitionBase.StrategyLeg = Me.Legs.Item(iLegIndex)
 
                 ' Legs in this block have no LegUnderlyingMarketID, so that value does not survive
                 ' a round trip for legs past index 126.
-                MsgICEImpactMessageBase.EncodeByteValue(8, binarywriter)
+                MsgICEImpactMessageBase.EncodeByteValue(26, binarywriter)
                 MsgICEImpactMessageBase.EncodeIntegerValue(objCurrentLeg.LegMarketID, binarywriter)
                 MsgICEImpactMessageBase.EncodeShortValue(objCurrentLeg.LegRatio, binarywriter)
                 MsgICEImpactMessageBase.EncodeStringValue(objCurrentLeg.LegSide, 1, binarywriter)
@@ -225,7 +226,7 @@ Public Class MsgICEImpactNewOptionStrategyDefinition
 
             ' This count is a short, unlike the byte count of the main leg block. The legs it
             ' covers are appended after the ones already read.
-            Dim iNumOfLegs2 As Integer = MsgICEImpactMessageBase.ReadICEShortValue(objBinaryReader)
+            Dim iNumOfLegs2 As Integer = MsgICEImpactMessageBase.TryReadICEShortValue(objBinaryReader, 0)
 
             For iIndex As Integer = 1 To iNumOfLegs2
                 ' The same length-and-seek scheme as the main leg block applies, so each extra leg

@@ -33,7 +33,7 @@ Public MustInherit Class MsgICEImpactStrategyDefinitionBase
         Public HedgeDelta As Integer
         Public HedgeStrategyCode As Short
 
-        Public Shared ReadOnly HedgeBodyLen As Byte = 20
+        Public Shared ReadOnly HedgeBodyLen As Byte = 24
     End Class
 
     ''' <summary>
