@@ -187,9 +187,9 @@ Public Class MsgICEImpactFuturesStrategyDefinition
             ' From here on, each read takes a fallback value that the field gets when the read
             ' cannot supply one.
             IsBlockOnly = TryReadICEStringValue(BR, 1, "")
-            NumOfMarketsNew = TryReadICEIntegerValue(BR, 0)
-            ' NumOfMarkets is replaced by NumOfMarketsNew, so the short read earlier is
-            ' dropped. When NumOfMarketsNew falls back to 0, NumOfMarkets becomes 0 as well.
+            NumOfMarketsNew = TryReadICEIntegerValue(BR, NumOfMarkets)
+            ' NumOfMarkets is replaced by NumOfMarketsNew. If the message ends before that
+            ' field, the short read earlier is kept.
             NumOfMarkets = NumOfMarketsNew
             StrategySymbol = TryReadICEStringValue(BR, 18, "")
             GTAllowed = TryReadICEStringValue(BR, 1, "")

@@ -107,7 +107,7 @@ Public Class MsgICEImpactOptionStrategyDefinition
         EncodeStringValue(IfNull(UnitQtyDenominator, ""), 1, oWriter)
         EncodeStringValue(IfNull(TestMarketIndicator, ""), 1, oWriter)
 
-        EncodeShortValue(CByte(BlockDetails.Count), oWriter)
+        EncodeByteValue(CByte(BlockDetails.Count), oWriter)
         For Each Block In BlockDetails
             ' 11 is the block body size: BlockType 1 + TradeType 2 + MinQty 8 bytes.
             EncodeByteValue(11, oWriter)
@@ -152,7 +152,7 @@ Public Class MsgICEImpactOptionStrategyDefinition
             RequestMarketType = ReadICEShortValue(oMessageStream)
             NumOfMarketsObsolete = ReadICEShortValue(oMessageStream)
             ' NumOfMarkets takes the obsolete count only until NumOfMarketsNew is read below.
-            ' If the message ends before that field, the 0 default replaces it.
+            ' If the message ends before that field, the obsolete count is kept.
             NumOfMarkets = NumOfMarketsObsolete
             MarketID = ReadICEIntegerValue(oMessageStream)
             UnderlyingMarketID = ReadICEIntegerValue(oMessageStream)
@@ -205,9 +205,10 @@ Public Class MsgICEImpactOptionStrategyDefinition
             SecuritySubType = ReadICEShortValue(oMessageStream)
 
             ' From here on every read uses a TryRead form with a default, so a message ending
-            ' after SecuritySubType still parses with empty strings and zeros.
+            ' after SecuritySubType still parses with empty strings, zeros and the obsolete
+            ' market count.
             IsBlockOnly = TryReadICEStringValue(oMessageStream, 1, "")
-            NumOfMarketsNew = TryReadICEIntegerValue(oMessageStream, 0)
+            NumOfMarketsNew = TryReadICEIntegerValue(oMessageStream, NumOfMarketsObsolete)
             NumOfMarkets = NumOfMarketsNew
             StrategySymbol = TryReadICEStringValue(oMessageStream, 18, "")
             GTAllowed = TryReadICEStringValue(oMessageStream, 1, "")
