@@ -254,17 +254,17 @@ Public Class MsgICEImpactProductDefinitionResponse
       ReadICEByteValue(reader)
       IsSerialOptionsSupported = ReadICEStringValue(reader, 1)
       IsTradable = ReadICEStringValue(reader, 1)
-      If pbData.Length > 529 Then
+      If pbData.Length >= 529 Then
         SettlePriceDenominator = ReadICEStringValue(reader, 1)
         MICCode = ReadICEStringValue(reader, 4)
         UnitQtyDenominator = ReadICEStringValue(reader, 1)
       Else
-        ' Payloads of 529 bytes or less carry no settle denominator, so the deal price
+        ' Payloads shorter than 529 bytes carry no settle denominator, so the deal price
         ' denominator stands in. MICCode and UnitQtyDenominator stay at their init values.
         SettlePriceDenominator = DealPriceDenominator
       End If
 
-      If pbData.Length > 558 Then
+      If pbData.Length >= 558 Then
         SecuritySubType = ReadICEShortValue(reader)
         HedgeOnly = ReadICEStringValue(reader, 1)
         ExchangeSilo = ReadICEStringValue(reader, 1)
