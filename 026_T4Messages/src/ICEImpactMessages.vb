@@ -119,7 +119,7 @@ Public Class MsgICEImpactMarketDataByMarketID
 
     Protected Overrides Sub InitMessageData()
 
-        BaseInitMessageData()
+        MyBase.InitMessageData()
         MarketIDs = New ArrayList
 
     End Sub
@@ -207,7 +207,7 @@ Public Class MsgICEImpactMarketDataByMarketType
 
     Protected Overrides Sub InitMessageData()
 
-        BaseInitMessageData()
+        MyBase.InitMessageData()
 
     End Sub
 

@@ -13,7 +13,7 @@ Public Class MsgICEImpactDebug
     End Sub
 
     Protected Overrides Sub InitMessageData()
-        BaseInitMessageData()
+        MyBase.InitMessageData()
     End Sub
 
     ''' <summary>

@@ -34,7 +34,7 @@ Public Class MsgICEImpactLogin
     ''' All TCP flags default to True except GetMarketEventMessages and GetStripInfoMessages.
     ''' </summary>
     Protected Overrides Sub InitMessageData()
-        BaseInitMessageData()
+        MyBase.InitMessageData()
         UserName = String.Empty
         Password = String.Empty
         GetMarketStatsUpdate = True

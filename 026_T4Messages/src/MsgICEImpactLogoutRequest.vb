@@ -22,7 +22,7 @@ Public Class MsgICEImpactLogoutRequest
     End Sub
 
     Protected Overrides Sub InitMessageData()
-        BaseInitMessageData()
+        MyBase.InitMessageData()
     End Sub
 
     Protected Overrides Function BuildMessageBytes() As Byte()

@@ -435,7 +435,7 @@ Public Class MsgICEImpactHistoricalReplay
     End Sub
 
     Protected Overrides Sub InitMessageData()
-        BaseInitMessageData()
+        MyBase.InitMessageData()
         ' Starts as an empty string rather than Nothing, so a new request always has an
         ' address value.
         MulticastGroupAddr = String.Empty

@@ -26,7 +26,7 @@ Public Class MsgICEImpactProductDefintion
 
 #Region " Initialization "
   Protected Overrides Sub InitMessageData()
-    BaseInitMessageData()
+    MyBase.InitMessageData()
     ' -1 marks no market type chosen. SecurityType starts empty rather than Nothing, so the
     ' multicast build and the XML always have a string to write.
     MarketType = -1
