@@ -57,7 +57,7 @@ Public Class MsgICEImpactSpecialFieldMessage
 
             ' A VB For evaluates its bound once, so the count is read before any field. A count of
             ' 0 yields an empty list.
-            For liFldCnt = 0 To ReadICEByteValue(loRdr) - 1
+            For liFldCnt = 0 To ReadICEShortValue(loRdr) - 1
                 Dim loNewField As Field = ParseField(loRdr)
 
                 ' Fields that ParseField rejects are dropped, so Fields can end up shorter than
@@ -92,14 +92,15 @@ Public Class MsgICEImpactSpecialFieldMessage
                         loFldValue = ReadICEIntegerValue(poRdr)
                     Case 8
                         loFldValue = ReadICELongValue(poRdr)
-                    Case 3
-                        'do Nothings
+                    Case Else
+                        poRdr.ReadBytes(lsValueLen)
                 End Select
 
                 If (loFldValue IsNot Nothing) Then
                     Return New Field(lbyFieldID, lsValueLen, loFldValue)
                 End If
             Case Else
+                poRdr.ReadBytes(lsValueLen)
                 Return Nothing
         End Select
 
@@ -130,7 +131,7 @@ Public Class MsgICEImpactSpecialFieldMessage
             EncodeLongValue(CLng(poField.Value), poWriter)
         ElseIf (loType = GetType(String)) Then
             EncodeByteValue(poField.FieldId, poWriter)
-            EncodeShortValue(8, poWriter)
+            EncodeShortValue(poField.ValueLength, poWriter)
             EncodeStringValue(Message.IfNull(CStr(poField.Value), ""), poField.ValueLength, poWriter)
         End If
 
