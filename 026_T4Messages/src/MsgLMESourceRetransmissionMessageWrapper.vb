@@ -40,16 +40,18 @@ Public Class MsgLMESourceRetransmissionMessageWrapper
       lMessageLength += 16 ' Size of header of GR and GR data
 
       WriteLMEUInt16(lMessageLength, oWriter)
-      ' The message count is always written as 1.
-      WriteLMEByte(1, oWriter)
+      ' The message count is written as 1, or as 0 when no message is present.
+      WriteLMEByte(If(Me.Message Is Nothing, CByte(0), CByte(1)), oWriter)
       WriteLMEString("", 1, oWriter) ' Reserved for future use
       WriteLMEUInt32(0, oWriter) ' Reserved for future use
       WriteLMEUInt64(0, oWriter) ' Reserved for future use
 
       ' The per-message length includes its own 4-byte header (length and type code), so a
       ' 20-byte body is written as 24.
-      WriteLMEUInt16(CType(lMessageBytes.Length + 4, UInt16), oWriter)
-      WriteLMEUInt16(CType(LMESource.GetLMESourceMessageTypeCodeFromMessageType(Me.Message.MessageType), UInt16), oWriter)
+      If Not Me.Message Is Nothing Then
+         WriteLMEUInt16(CType(lMessageBytes.Length + 4, UInt16), oWriter)
+         WriteLMEUInt16(CType(LMESource.GetLMESourceMessageTypeCodeFromMessageType(Me.Message.MessageType), UInt16), oWriter)
+      End If
 
       oWriter.Write(lMessageBytes)
       Return oBuffer.ToArray
