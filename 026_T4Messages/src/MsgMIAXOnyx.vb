@@ -37,9 +37,9 @@ Public MustInherit Class MsgMIAXOnyx
 
     Protected Function ReadTimestamp(ByVal reader As BinaryReader) As DateTime
         Dim nanoseconds As Long = reader.ReadInt64()
-        ' Dividing as Double and converting with CLng rounds sub-tick values to even rather
+        ' Dividing as Decimal and converting with CLng rounds sub-tick values to even rather
         ' than truncating them. For example, 150 ns gives 1.5, which becomes 2 ticks.
-        Return Epoch.AddTicks(CLng(nanoseconds / 100))
+        Return Epoch.AddTicks(CLng(CDec(nanoseconds) / 100D))
     End Function
 
     Protected Sub WritePaddedString(ByVal Writer As BinaryWriter, ByRef psString As String, ByVal piLength As Integer)
