@@ -80,6 +80,7 @@ Public Class MsgMarketDetails
         miDenominator = 1
         mdblTickValue = 1
         moMinPriceIncrement = New Price(1D)
+        mdecPointValue = Nothing
         miDecimals = 0
     End Sub
 
@@ -812,6 +813,7 @@ Public Class MsgMarketDetails
         End If
         If mdblTickValue = 0 Then
             mdblTickValue = 1
+            mdecPointValue = Nothing
         End If
         If miRTSNumerator = 0 Then
             miRTSNumerator = miNumerator
@@ -830,6 +832,7 @@ Public Class MsgMarketDetails
         ' default, means not set and is derived here.
         If moMinPriceIncrement = 0L Then
             moMinPriceIncrement = Price.NumeratorToMinPriceIncrement(miNumerator, miDenominator)
+            mdecPointValue = Nothing
         End If
         If miDecimals < 0 Then
             miDecimals = Price.DenominatorToDecimals(miDenominator)
@@ -929,7 +932,11 @@ Public Class MsgMarketDetails
             loWriter.Write(msExchangeDetailsJSON)
             loWriter.Write(mdblMaintVolScan)
             For liLegNo As Int32 = 0 To moLegs.Count - 1
-                loWriter.Write(moLegs(liLegNo).ExpiryDate)
+                If moLegs(liLegNo) IsNot Nothing Then
+                    loWriter.Write(moLegs(liLegNo).ExpiryDate)
+                Else
+                    loWriter.Write(0)
+                End If
             Next
 
             lbResult = loStream.ToArray
@@ -1218,9 +1225,9 @@ Public Class MsgMarketDetails
 
     ''' <summary>
     ''' Most fields go through their setters, so only real differences raise Changed and
-    ''' ClientChanged. Margins of zero or less leave the current margin in place. The price
-    ''' fields are copied straight into the backing fields, so a difference there raises no
-    ''' flag, and the Decimals and MinPriceIncrement assignments below then find equal values.
+    ''' ClientChanged. Margins of zero or less leave the current margin in place. The other
+    ''' price fields are copied straight into the backing fields, so a difference there raises
+    ''' no flag, while decimals and the min price increment go through their setters.
     ''' </summary>
     Public Sub ApplyChanges(poNew As MsgMarketDetails)
         If poNew IsNot Nothing Then
@@ -1257,8 +1264,8 @@ Public Class MsgMarketDetails
             msRTSPriceCode = poNew.msRTSPriceCode   ' RTSPriceCode
             mdblTickValue = poNew.mdblTickValue   ' TickValue
             mdblRTSTickValue = poNew.mdblRTSTickValue   ' RTSTickValue
-            miDecimals = poNew.miDecimals
-            moMinPriceIncrement = poNew.moMinPriceIncrement
+            SetDecimals(poNew.miDecimals)
+            SetMinPriceIncrement(poNew.moMinPriceIncrement)
             UnderlyingMarketID = poNew.UnderlyingMarketID
             VolumeIncrement = poNew.VolumeIncrement
             VTT = poNew.VTT
