@@ -52,8 +52,7 @@ Public Class MsgMarketDetailsMulti
     ' The first block's count is written as Int16, so it holds at most 32767 children. The rest go
     ' to the overflow block, e.g. 40000 children gives 32767 here and 7233 later.
     Dim liCount As Short = CShort(Math.Min(moCol.Count, 32767))
-    ' An exception here is traced and not rethrown, and the fields after the block are still
-    ' written.
+    ' An exception here is traced and rethrown, so no partly written block is returned.
     Try
       loBW.Write(liCount)
       For i = 0 To liCount - 1
@@ -67,6 +66,7 @@ Public Class MsgMarketDetailsMulti
       Next
     Catch ex As Exception
       Trace.WriteLine(String.Format("MsgMarketDetailsMulti::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", moCol.Count, i, loMsg Is Nothing, ex.ToString(), "Error"))
+      Throw
     End Try
 
     WriteShortString(loBW, ExchangeID)
@@ -87,6 +87,7 @@ Public Class MsgMarketDetailsMulti
         Next
       Catch ex As Exception
         Trace.WriteLine(String.Format("MsgMarketDetailsMulti::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", moCol.Count, i, loMsg Is Nothing, ex.ToString(), "Error"))
+        Throw
       End Try
     End If
     Return loMS.ToArray
