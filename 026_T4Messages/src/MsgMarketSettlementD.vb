@@ -374,6 +374,11 @@ Public Class MsgMarketSettlementD
         XMLUtil.SaveAttribute(loMsgNode, "OpenInterestTime", mdOpenInterestTime)
         XMLUtil.SaveAttribute(loMsgNode, "OpenInterestTradeDate", mdOpenInterestTradeDate)
 
+        'Prev Open Interest
+        XMLUtil.SaveAttribute(loMsgNode, "PrevOpenInterest", miPrevOpenInterest)
+        XMLUtil.SaveAttribute(loMsgNode, "PrevOpenInterestTime", mdPrevOpenInterestTime)
+        XMLUtil.SaveAttribute(loMsgNode, "PrevOpenInterestTradeDate", mdPrevOpenInterestTradeDate)
+
         'Cleared Volume
         XMLUtil.SaveAttribute(loMsgNode, "ClearedVolume", miClearedVolume)
         XMLUtil.SaveAttribute(loMsgNode, "ClearedVolumeTime", mdClearedVolumeTime)
