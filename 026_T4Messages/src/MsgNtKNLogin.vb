@@ -38,13 +38,31 @@ Public Class MsgNtKNLogin
         ' Key names match the tags the XML parser reads back, and only the last pair has no
         ' trailing comma. E.g. LoginID "u1", Password "p", Organization "o" gives
         ' [{"data_type":"LOGIN_DATA","login_id":"u1","password":"p","org":"o"}].
-        oJson.AppendFormat("""data_type"":""{0}"",", DataType)
-        oJson.AppendFormat("""login_id"":""{0}"",", LoginID)
-        oJson.AppendFormat("""password"":""{0}"",", Password)
-        oJson.AppendFormat("""org"":""{0}""", Organization)
+        oJson.AppendFormat("""data_type"":""{0}"",", JsonEscape(DataType))
+        oJson.AppendFormat("""login_id"":""{0}"",", JsonEscape(LoginID))
+        oJson.AppendFormat("""password"":""{0}"",", JsonEscape(Password))
+        oJson.AppendFormat("""org"":""{0}""", JsonEscape(Organization))
         oJson.Append("}]")
 
         Return Encoding.UTF8.GetBytes(oJson.ToString())
+    End Function
+
+    Private Shared Function JsonEscape(ByVal psValue As String) As String
+        If psValue Is Nothing Then Return ""
+        Dim oSb As New StringBuilder
+        For Each c As Char In psValue
+            Select Case c
+                Case """"c : oSb.Append("\""")
+                Case "\"c : oSb.Append("\\")
+                Case Else
+                    If AscW(c) < &H20 Then
+                        oSb.Append("\u").Append(AscW(c).ToString("x4"))
+                    Else
+                        oSb.Append(c)
+                    End If
+            End Select
+        Next
+        Return oSb.ToString()
     End Function
 
     Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
