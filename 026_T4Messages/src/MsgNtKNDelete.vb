@@ -55,7 +55,7 @@ Public Class MsgNtKNDelete
             oXmlDoc.LoadXml(sJSON)
             ' Data keeps the whole received root element so BuildMessageXML can nest it unchanged;
             ' only data_type is copied into its own field.
-            Data = oXmlDoc.FirstChild
+            Data = oXmlDoc.DocumentElement
             For Each oXmlNode As System.Xml.XmlNode In Data.ChildNodes
                 Dim sKey As String = XMLUtil.GetAttribute(oXmlNode, "Key", "")
                 Select Case sKey

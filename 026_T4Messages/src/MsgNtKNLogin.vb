@@ -80,7 +80,7 @@ Public Class MsgNtKNLogin
         If sJSON <> "" Then
             Dim oXmlDoc As New System.Xml.XmlDocument
             oXmlDoc.LoadXml(sJSON)
-            Dim oXmlRoot As System.Xml.XmlNode = oXmlDoc.FirstChild
+            Dim oXmlRoot As System.Xml.XmlNode = oXmlDoc.DocumentElement
             For Each oXmlNode As System.Xml.XmlNode In oXmlRoot.ChildNodes
                 ' Each child is a Key/Value pair. Unknown keys are ignored, and a repeated key
                 ' keeps its last value.

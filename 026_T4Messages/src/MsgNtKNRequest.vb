@@ -60,7 +60,7 @@ Public Class MsgNtKNRequest
         If sJSON <> "" Then
             Dim oXmlDoc As New System.Xml.XmlDocument
             oXmlDoc.LoadXml(sJSON)
-            Dim oXmlRoot As System.Xml.XmlNode = oXmlDoc.FirstChild
+            Dim oXmlRoot As System.Xml.XmlNode = oXmlDoc.DocumentElement
             For Each oXmlNode As System.Xml.XmlNode In oXmlRoot.ChildNodes
                 Dim sKey As String = XMLUtil.GetAttribute(oXmlNode, "Key", "")
                 Select Case sKey
