@@ -90,7 +90,7 @@ Partial Public MustInherit Class MsgOptiqMDGApplicationBase
 
             If sTokensSOH(iTagLoop) <> MsgOptiqMDGApplicationBase.sEmptyField Then
                 'Split tag/value here
-                sTag = sTokensSOH(iTagLoop).Split("="c)
+                sTag = sTokensSOH(iTagLoop).Split(New Char() {"="c}, 2)
 
                 ' Tokens with a blank tag name, such as an empty token after a trailing SOH, are
                 ' skipped.
@@ -104,7 +104,7 @@ Partial Public MustInherit Class MsgOptiqMDGApplicationBase
                         iTag = -100
                     End If
 
-                    ProcessSBETagValue(iTag, sTag(0), sTag(1))
+                    ProcessSBETagValue(iTag, sTag(0), If(sTag.Length > 1, sTag(1), Nothing))
                 End If
             End If
 
