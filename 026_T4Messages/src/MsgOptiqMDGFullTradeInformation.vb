@@ -148,6 +148,14 @@ Public Class MsgOptiqMDGFullTradeInformation : Inherits MsgOptiqMDGApplicationBa
         EvaluatedPrice = sEmptyField
         MessagePriceNotation = sEmptyField
         TradeUniqueIdentifier = sEmptyField
+        MissingPrice = sEmptyField
+        PreTradeTransparencyWaiverRelatedtoSizeandScale = sEmptyField
+        PortfolioTransactionIndicator = sEmptyField
+        ContingentTransactionIndicator = sEmptyField
+        PublicationModeIlliquid = sEmptyField
+        PublicationModeSizeSpecific = sEmptyField
+        VenueofPublication = sEmptyField
+        PostTradeDeferralFlags = sEmptyField
     End Sub
 
     ''' <summary>
