@@ -10,16 +10,16 @@ Public Class MsgOptiqMDGPriceUpdate
     Public EventTime As String
 
     ''' <summary>
-    ''' Fields start as "nul" rather than sEmptyField. A tag missing from a received group therefore
-    ''' leaves "nul" in that field.
+    ''' Fields start as sEmptyField. A tag missing from a received group therefore
+    ''' leaves sEmptyField in that field.
     ''' </summary>
     Public Class PriceUpdate
-        Public MaketDataPriceType As String = "nul"
-        Public SymbolIndex As String = "nul"
-        Public Price As String = "nul"
-        Public Quantity As String = "nul"
-        Public InbalanceQuantity As String = "nul"
-        Public InbalanceQuantitySide As String = "nul"
+        Public MaketDataPriceType As String = sEmptyField
+        Public SymbolIndex As String = sEmptyField
+        Public Price As String = sEmptyField
+        Public Quantity As String = sEmptyField
+        Public InbalanceQuantity As String = sEmptyField
+        Public InbalanceQuantitySide As String = sEmptyField
     End Class
     Public Updates As List(Of PriceUpdate)
 
@@ -79,7 +79,7 @@ Public Class MsgOptiqMDGPriceUpdate
                 ' Nothing to do
             Case "priceType"
                 ' Every priceType opens a new entry, so two consecutive priceType tags make two
-                ' entries. The second fields of the first entry keep "nul".
+                ' entries. The second fields of the first entry keep sEmptyField.
                 Me.Updates.Add(New PriceUpdate)
                 Me.Updates(Me.Updates.Count - 1).MaketDataPriceType = psValue
             Case "symbolIndex"
