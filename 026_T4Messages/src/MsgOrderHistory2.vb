@@ -80,7 +80,7 @@ Public Class MsgOrderHistory2
         Dim xmlDoc As New XmlDocument
         Dim mxmlNodeMessage As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, MessageType.ToString, "")
         xmlDoc.AppendChild(mxmlNodeMessage)
-        XMLUtil.SaveAttribute(mxmlNodeMessage, "UniqueUD", UniqueID)
+        XMLUtil.SaveAttribute(mxmlNodeMessage, "UniqueID", UniqueID)
         XMLUtil.SaveAttribute(mxmlNodeMessage, "MarketID", MarketID)
         XMLUtil.SaveAttribute(mxmlNodeMessage, "AccountID", AccountID)
         ' Array items are appended after the attributes.
