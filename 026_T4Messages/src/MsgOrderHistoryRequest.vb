@@ -56,7 +56,7 @@ Public Class MsgOrderHistoryRequest
         xmlNode = xmlDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         xmlDoc.AppendChild(xmlNode)
 
-        XMLUtil.SaveAttribute(xmlNode, "UniqueUD", UniqueID)
+        XMLUtil.SaveAttribute(xmlNode, "UniqueID", UniqueID)
         XMLUtil.SaveAttribute(xmlNode, "TradeDate", TradeDate.ToString)
 
 
