@@ -89,7 +89,7 @@ Partial Public Class MsgOrderSubmission2
         MarketID = ""
         ExchangeLoginID = ""
         ExecutingLoginID = ""
-        ExchangeLocation = Chr(34)
+        ExchangeLocation = ""
         UserID = ""
         UserName = ""
         UserAddress = ""
@@ -318,7 +318,7 @@ Partial Public Class MsgOrderSubmission2
         CustomerReference = ReadShortString(oReader)
         BillingFee = ReadInt(oReader, IntSize.Byte)
         OmnibusAccount = ReadShortString(oReader)
-        ExecutingGroupID = UCase(oReader.ReadString)
+        ExecutingGroupID = UCase(ReadShortString(oReader))
         OrderLink = ReadInt(oReader, IntSize.Byte)
         ExecutingLoginID = ReadShortString(oReader)
         SessionID = UCase(ReadShortString(oReader))
