@@ -283,7 +283,7 @@ Public Class MsgOrderUpdate
       moTradeLegs.BuildMessageBytes16(loWriter)
 
       Message.WriteStringDictionary(loWriter, InstructionExtra)
-      loWriter.Write(ActivationDetails)
+      loWriter.Write(Message.IfNull(ActivationDetails, ""))
     Finally
       SyncCtl.ExitLock("MsgOrderUpdate::BuildMessageBytes")
     End Try
