@@ -490,6 +490,7 @@ Public Class MsgOrderUpdate
       XMLUtil.SaveAttribute(loElmt, "TradeDate", TradeDate.ToString())
       XMLUtil.SaveAttribute(loElmt, "ExchangeID", ExchangeID)
       XMLUtil.SaveAttribute(loElmt, "ExchangeLoginID", ExchangeLoginID)
+      XMLUtil.SaveAttribute(loElmt, "UserID", UserID)
       XMLUtil.SaveAttribute(loElmt, "UserName", UserName)
       XMLUtil.SaveAttribute(loElmt, "UserAddress", UserAddress)
       XMLUtil.SaveAttribute(loElmt, "BuySell", BuySell.ToString)

@@ -854,6 +854,7 @@ Public Class MsgOrderUpdateD
 			XMLUtil.SaveAttribute(loNode, "TradeDate", TradeDate)
 			XMLUtil.SaveAttribute(loNode, "ExchangeID", ExchangeID)
 			XMLUtil.SaveAttribute(loNode, "ExchangeLoginID", ExchangeLoginID)
+			XMLUtil.SaveAttribute(loNode, "UserID", UserID)
 			XMLUtil.SaveAttribute(loNode, "UserName", UserName)
 			XMLUtil.SaveAttribute(loNode, "UserAddress", UserAddress)
 			XMLUtil.SaveAttribute(loNode, "BuySell", BuySell)
