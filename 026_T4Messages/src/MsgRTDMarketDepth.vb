@@ -92,7 +92,7 @@ Public Class MsgRTDMarketDepth
   End Sub
 
   Public Sub New(ByVal piMessageVersion As Short, ByVal pbData As Byte())
-    MyBase.New(MessageType.RTDMarketDepth, MessageCategory.Depth, piMessageVersion, mciMessageVersion, pbData, True, False)
+    MyBase.New(MessageType.RTDMarketDepth, MessageCategory.RTD, piMessageVersion, mciMessageVersion, pbData, True, False)
   End Sub
 
 
@@ -150,7 +150,9 @@ Public Class MsgRTDMarketDepth
       Write7BitPriceN(writer, oTrade.LastTradePrice)
       Write7BitInt(writer, oTrade.LastTradeVolume)
 
-      Write7BitPriceN(writer, oTrade.NetChange)
+      If MessageVersion >= 3 Then
+        Write7BitPriceN(writer, oTrade.NetChange)
+      End If
 
       Dim iCount As Integer
       Dim oLine As DepthLine
