@@ -320,7 +320,7 @@ Public Class MsgRTDMarketSettlement : Inherits MsgMarketBase
         Set(ByVal value As Date)
             If Me.mdSettlementHeldTime <> value Then
                 mdSettlementHeldTime = value
-                SettlementChanged = True
+                HeldSettlementChanged = True
             End If
         End Set
     End Property
