@@ -579,7 +579,7 @@ Public Class MsgBannerRefresh
     Public UserID As String
 
     Public Sub New()
-        MyBase.New(MessageType.IdentityStatusUpdate, MessageCategory.Misc, MsgBannerRefresh.mciMessageVersion)
+        MyBase.New(MessageType.BannerRefresh, MessageCategory.Misc, MsgBannerRefresh.mciMessageVersion)
     End Sub
 
     Public Sub New(ByVal piMessageVersion As Short, ByVal pbData() As Byte)
