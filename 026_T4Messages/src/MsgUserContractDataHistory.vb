@@ -164,7 +164,7 @@ Public Class MsgUserContractDataHistory
 
       For Each ExpItem As ExpiryItem In Item.Expiries
         Dim GrandChildNode As XmlNode = Node.OwnerDocument.CreateNode(XmlNodeType.Element, "History", "")
-        Node.AppendChild(GrandChildNode)
+        ChildNode.AppendChild(GrandChildNode)
         XMLUtil.SaveAttribute(GrandChildNode, "ExpiryDate", ExpItem.ExpiryDate)
         XMLUtil.SaveAttribute(GrandChildNode, "TradeDate", ExpItem.TradeDate)
         XMLUtil.SaveAttribute(GrandChildNode, "UpdateTime", ExpItem.UpdateTime)
