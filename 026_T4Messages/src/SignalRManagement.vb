@@ -84,6 +84,7 @@ Public Class MsgSignalRConnection
         XMLUtil.SaveAttribute(loXMLParentNode, "UserId", UserId)
 
         For Each loExchange As Exchange In Exchanges
+            If loExchange Is Nothing Then Continue For
             loXMLNode = loXMLDoc.CreateNode(XmlNodeType.Element, "ExchangeId", "")
             loXMLParentNode.AppendChild(loXMLNode)
 
