@@ -715,6 +715,7 @@ Public Class MsgExOrderUpdateMultiD
       Next
     Catch ex As Exception
       Trace.WriteLine(String.Format("MsgOrderUpdateMultiD::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", List.Count, i, moOrderUpdate Is Nothing, ex.ToString, "Error"))
+      Throw
     End Try
 
     Return moMemory.ToArray
