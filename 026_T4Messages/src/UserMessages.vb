@@ -474,25 +474,25 @@ Public Class MsgPrivilagedLoginAnnouncement
     Dim aoMemStream As New System.IO.MemoryStream(pbData)
     Dim aoReader As New System.IO.BinaryReader(aoMemStream, System.Text.Encoding.UTF8)
 
-    Me.UserID = aoReader.ReadString
-    Me.UserName = aoReader.ReadString
-    Me.FirmID = aoReader.ReadString
-    Me.Firm = aoReader.ReadString
-    Me.ParentFirmID = aoReader.ReadString
-    Me.ParentFirm = aoReader.ReadString
+    Me.UserID = ReadShortString(aoReader)
+    Me.UserName = ReadShortString(aoReader)
+    Me.FirmID = ReadShortString(aoReader)
+    Me.Firm = ReadShortString(aoReader)
+    Me.ParentFirmID = ReadShortString(aoReader)
+    Me.ParentFirm = ReadShortString(aoReader)
     Dim RoleCount As Integer = aoReader.ReadInt32
         Roles = New List(Of String)
         For i As Integer = 0 To RoleCount - 1
-            Roles.Add(aoReader.ReadString())
+            Roles.Add(ReadShortString(aoReader))
         Next
         Dim ExchangeCount As Integer = aoReader.ReadInt32
         Exchanges = New List(Of Exchange)
         For i As Integer = 0 To ExchangeCount - 1
             Dim Ex As New Exchange
-            Ex.ExchangeID = aoReader.ReadString
-            Ex.PrimaryUserID = aoReader.ReadString
-            Ex.SecondaryUserID = aoReader.ReadString
-            Ex.Location = aoReader.ReadString
+            Ex.ExchangeID = ReadShortString(aoReader)
+            Ex.PrimaryUserID = ReadShortString(aoReader)
+            Ex.SecondaryUserID = ReadShortString(aoReader)
+            Ex.Location = ReadShortString(aoReader)
             Exchanges.Add(Ex)
         Next
     End Sub
@@ -555,8 +555,8 @@ Public Class MsgSSIChallenge
   End Function
 
   Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
-    ReDim ChallengeValue(pbData.Length)
-    pbData.CopyTo(ChallengeValue, 0)
+    Dim aoReader As New IO.BinaryReader(New IO.MemoryStream(pbData))
+    ChallengeValue = aoReader.ReadBytes(aoReader.ReadInt32)
   End Sub
 
 
