@@ -50,6 +50,8 @@ Public Class MsgWTHeartbeat
     ' or "False" through CStr, so readers of the two forms must expect different spellings.
     sb.Append(CStr(IIf(Me.IsSiteAvailable, 1, 0)))
     sb.Append("©")
+    ' The disconnected flag goes out inverted, 0 when disconnected. Nothing here reads the byte
+    ' form (ParseMessageBytes throws), so it stays as the web client receives it.
     sb.Append(CStr(IIf(Me.IsDisconnected, 0, 1)))
     sb.Append("©")
     sb.Append(CStr(Me.LogoutReason))
@@ -486,6 +488,8 @@ Public Class MsgWTOrderBookRemove
     Dim xmlDoc As New XmlDocument
     Dim root As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
     xmlDoc.AppendChild(root)
+
+    XMLUtil.SaveAttribute(root, "Key", Me.Key)
 
     Return root.OuterXml
   End Function
