@@ -303,10 +303,11 @@ Partial Public Class CSVBuilder
       End If
       Trace.WriteLine(String.Format("T4Definitions::Util::CSVBuilder::ToFile  Moving Temp File={0} to File={1}", fi.FullName, path & file))
       fi.MoveTo(path & file)
+      Return path & file
     Catch ex As Exception
       Trace.WriteLine(String.Format("T4Definitions::Util::CSVBuilder::ToFile  Line Count={0} Line Progress={1} Error={2}", moLines.Count, lnIndex, ex.ToString))
     End Try
-    ' The result is always Nothing; success or failure shows only in the trace output.
+    ' The result is the written file's path on success and Nothing on failure; details show in the trace output.
     Return Nothing
   End Function
   Public Function ToHTMLTable() As String
