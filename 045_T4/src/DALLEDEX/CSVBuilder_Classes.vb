@@ -69,12 +69,12 @@ Partial Public Class CSVBuilder
           If Not moParent.QuoteNumbers Then
             'if not quoting numbers, check if the value is a number.
             Dim dVal As Double = 0
-            ' Parsing uses the current culture. Numbers are written unquoted with commas removed.
+            ' Parsing uses the current culture. Numbers are written unquoted with group separators removed.
             ' For example, 42 becomes =42 and 1,234 becomes 1234 (no prefix, since it contained a
             ' delimiter).
             If Double.TryParse(sSubText, dVal) Then
-              sQuote = ""
-              sSubText = sSubText.Replace(",", "")
+              sSubText = sSubText.Replace(System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator, "")
+              If Not sSubText.Contains(CSVBuilder.csDelim) Then sQuote = ""
             End If
           End If
           sRet &= sEquals & sQuote & sSubText & sQuote
