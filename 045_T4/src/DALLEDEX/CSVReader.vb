@@ -48,7 +48,12 @@ Public Class CSVReader
       ' Every field is expected to be quoted. The outer quotes are stripped and the text is split
       ' on quote-comma-quote, so "a","b" gives a and b.
       sRawLine = sRawLine.Substring(1, sRawLine.Length - 2)
-      Return New List(Of String)(sRawLine.Split(New String() {CSVReader.csQuotedDelim}, StringSplitOptions.None))
+      Dim lsFields As New List(Of String)(sRawLine.Split(New String() {CSVReader.csQuotedDelim}, StringSplitOptions.None))
+      ' Doubled quotes inside a field stand for one quote character.
+      For i As Integer = 0 To lsFields.Count - 1
+        lsFields(i) = lsFields(i).Replace(CSVReader.csQuote & CSVReader.csQuote, CSVReader.csQuote)
+      Next
+      Return lsFields
     Else
       sRawData = Me.SR.ReadLine
       If sRawData Is Nothing Then

@@ -43,7 +43,12 @@ Namespace T4
                 Else
                     ' Strip Enclosing Quotes
                     sData = sData.Substring(1, sData.Length - 2)
-                    Return New List(Of String)(sData.Split(New String() {csQuotedDelim}, StringSplitOptions.None))
+                    Dim lsFields As New List(Of String)(sData.Split(New String() {csQuotedDelim}, StringSplitOptions.None))
+                    ' Doubled quotes inside a field stand for one quote character.
+                    For i As Integer = 0 To lsFields.Count - 1
+                        lsFields(i) = lsFields(i).Replace(csQuote & csQuote, csQuote)
+                    Next
+                    Return lsFields
                 End If
             Else
                 Dim sLine As String = SR.ReadLine()
