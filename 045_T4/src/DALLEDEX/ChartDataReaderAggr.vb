@@ -157,10 +157,10 @@ Namespace T4
                 End If
 
                 ' Read past anything left over at the end
-                If moReader.BaseStream.Position - lPosition < llBlockLength Then
+                If moReader.BaseStream.Position - lPosition <= llBlockLength Then
                     ' The block is taken to end at lPosition + 1 + llBlockLength. Example: with a
                     ' length of 10 read at position 100 and the position now at 106, the seek
-                    ' moves 5 bytes to 111. The skip runs only while fewer than llBlockLength
+                    ' moves 5 bytes to 111. The skip runs only while fewer than 1 + llBlockLength
                     ' bytes have been consumed.
                     moReader.BaseStream.Seek(1 + llBlockLength - (moReader.BaseStream.Position - lPosition), IO.SeekOrigin.Current)
                 End If
