@@ -386,6 +386,7 @@ Namespace T4
                poMktState.PriceCode <> psPriceCode OrElse _
                poMktState.TickValue <> pdecTickValue OrElse _
                poMktState.VTT <> psVTT OrElse _
+               poMktState.MinCabPrice.HasValue <> poMinCabPrice.HasValue OrElse _
                poMktState.MinCabPrice <> poMinCabPrice Then
 
                 Select Case Me.FormatType
