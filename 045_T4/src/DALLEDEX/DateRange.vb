@@ -126,7 +126,10 @@ Public Class DateRange
 
   Public Shared Function Remove(ByVal r1 As DateRange, ByVal r2 As DateRange) As DateRange()
     'removes a DateRange from another DateRange.
-    If Not r1.Intersects(r2) Then
+    If r1.IsEmpty Then
+      Return New DateRange() {}
+    End If
+    If r2.IsEmpty OrElse Not r1.Intersects(r2) Then
       Return New DateRange() {r1}
     End If
     Dim rngList As New List(Of DateRange)

@@ -452,7 +452,10 @@ Namespace T4
         ''' gives 3/1–3/9 and 3/16–3/31. If there is no overlap, r1 is returned unchanged.
         ''' </summary>
         Public Shared Function Remove(r1 As DateRange, r2 As DateRange) As DateRange()
-            If Not r1.Intersects(r2) Then
+            If r1.IsEmpty Then
+                Return New DateRange() {}
+            End If
+            If r2.IsEmpty OrElse Not r1.Intersects(r2) Then
                 Return New DateRange() {r1}
             End If
 
