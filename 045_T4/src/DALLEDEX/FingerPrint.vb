@@ -136,8 +136,8 @@ Public Class FingerPrint
   ''' <returns></returns>
   Private Shared Function identifier(wmiClass As String, wmiProperty As String) As String
     Dim result As String = ""
-    Dim mc As New ManagementClass(wmiClass)
-    Dim moc As ManagementObjectCollection = mc.GetInstances()
+    Using mc As New ManagementClass(wmiClass)
+    Using moc As ManagementObjectCollection = mc.GetInstances()
     For Each mo As ManagementObject In moc
       ' The first non-null value wins and later instances are ignored. An empty result means no
       ' instance had the property or every read threw.
@@ -150,6 +150,8 @@ Public Class FingerPrint
         End Try
       End If
     Next
+    End Using
+    End Using
     Return result
   End Function
 
@@ -199,8 +201,9 @@ Public Class FingerPrint
           mbIsVirtualMachine = False
           ' Only the listed classes that exist on this machine are probed. A class that is not
           ' present is never visited.
-          Dim moSearch As New ManagementObjectSearcher("Select * from meta_class") ' All WMI classes
-          For Each manObj As ManagementObject In moSearch.Get
+          Using moSearch As New ManagementObjectSearcher("Select * from meta_class") ' All WMI classes
+          Using loClasses As ManagementObjectCollection = moSearch.Get
+          For Each manObj As ManagementObject In loClasses
             Dim namespaceProperty As PropertyData = manObj.Properties("__CLASS") ' meta_class is the meta class of everything - need to route down to the individual namespace, e.g. method, property level
             If namespaceProperty.Type = CimType.String Then
               Dim sClass As String = CStr(namespaceProperty.Value)
@@ -216,6 +219,8 @@ Public Class FingerPrint
               End Select
             End If
           Next
+          End Using
+          End Using
           Trace.WriteLine($"{NameOf(FingerPrint)}::{NameOf(IsVirtualMachine)} duration: {loDuration.StopMilliseconds():#,##0.0}ms")
         End If
       Catch ex As Exception
@@ -241,8 +246,9 @@ Public Class FingerPrint
   ''' <param name="psManagementClass">WMI ManagementClass to run query against</param>
   Private Shared Function CheckForVMIdentifiers(psManagementClass As String) As Boolean
     Try
-      Dim loSearch As New ManagementObjectSearcher("Select * from " + psManagementClass)
-      For Each lo As ManagementObject In loSearch.Get
+      Using loSearch As New ManagementObjectSearcher("Select * from " + psManagementClass)
+      Using loResults As ManagementObjectCollection = loSearch.Get
+      For Each lo As ManagementObject In loResults
         For Each loProp As PropertyData In lo.Properties
           ' Only string-typed properties are examined. String arrays are checked element by
           ' element.
@@ -268,6 +274,8 @@ Public Class FingerPrint
           End If
         Next
       Next
+      End Using
+      End Using
     Catch oME As ManagementException
       'Do Nothing
     Catch ex As Exception
