@@ -135,7 +135,7 @@ Public Class JsonUtil
       settings.Formatting = Formatting.None
       settings.NullValueHandling = NullValueHandling.Ignore
       settings.DefaultValueHandling = DefaultValueHandling.IgnoreAndPopulate
-      Return JsonConvert.DeserializeObject(Of T)(json)
+      Return JsonConvert.DeserializeObject(Of T)(json, settings)
     Catch ex As Exception
       Tracing.ErrorTrace($"{NameOf(JsonUtil)}::{NameOf(FromJSON)} Error: {ex.ToString()}")
       ' Any parse error is traced and gives Nothing (0 for numeric T), which callers cannot tell
