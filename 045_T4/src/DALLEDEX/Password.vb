@@ -189,20 +189,20 @@ Public Class Password
         End If
         oRequirements = doDescription.SelectNodes("Root/Requirement")
         If oRequirements IsNot Nothing Then
-          ' Each Requirement becomes one numbered entry, starting at 1.
+          ' Each Description becomes one numbered entry, starting at 1.
           For Each oRequirement In oRequirements
-            oDescription = oRequirement.SelectSingleNode("Description")
-            If oDescription IsNot Nothing Then
+            For Each oDescription In oRequirement.SelectNodes("Description")
               sDescription &= iCount.ToString & ") " & oDescription.InnerText
-              ' Category children make the count exceed one, so the description ends with ":" to
+              ' Category children make the description end with ":" to
               ' introduce the tab-indented list below it. Otherwise it ends with ".".
-              If oRequirement.ChildNodes.Count > 1 Then
+              If oRequirement.SelectNodes("Category").Count > 0 Then
                 sDescription &= ":"
               Else
                 sDescription &= "."
               End If
               sDescription &= vbCrLf
-            End If
+              iCount += 1
+            Next
 
             oCategories = oRequirement.SelectNodes("Category")
             If oCategories IsNot Nothing Then
@@ -213,7 +213,6 @@ Public Class Password
 
             ' A blank line separates entries.
             sDescription &= vbCrLf
-            iCount += 1
           Next
         End If
       End If
