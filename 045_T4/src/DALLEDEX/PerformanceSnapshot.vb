@@ -65,7 +65,7 @@ Public Class PerformanceSnapshot
     Try
 
       sb.Append("Time [")
-      sb.Append(HighResolutionDateTime.Now.ToString("hh:mm:ss.fff"))
+      sb.Append(HighResolutionDateTime.Now.ToString("HH:mm:ss.fff"))
       sb.Append("] ")
       If Not String.IsNullOrWhiteSpace(msIdentifier) Then
         sb.Append("ID [")
@@ -92,6 +92,7 @@ Public Class PerformanceSnapshot
           sb.Append(XThread.UserProcessorTime.ToString())
           sb.Append("]")
           ' A thread's first call has no stored baseline, so the delta section is omitted.
+          SyncLock mdThreadCPUUsage
           If mdThreadCPUUsage.ContainsKey(XThread.Id) Then
             sb.Append(" ThPTD [t")
             ' D7 pads the tick difference to seven digits. Ticks are 100 ns, so 0012345 is about
@@ -103,6 +104,7 @@ Public Class PerformanceSnapshot
           End If
           ' The current times become the baseline for this thread's next call on this instance.
           mdThreadCPUUsage.Item(XThread.Id) = New Tuple(Of Long, Long)(XThread.TotalProcessorTime.Ticks, XThread.UserProcessorTime.Ticks)
+          End SyncLock
           Exit For
         End If
       Next

@@ -208,8 +208,7 @@ Namespace T4
 
             Try
                 sbStatistics.Append("Time [")
-                ' "hh" is a 12-hour clock and no AM/PM marker is written.
-                sbStatistics.Append(HighResolutionDateTime.Now.ToString("hh:mm:ss.fff"))
+                sbStatistics.Append(HighResolutionDateTime.Now.ToString("HH:mm:ss.fff"))
                 sbStatistics.Append("] ")
 
                 If Not String.IsNullOrWhiteSpace(msIdentifier) Then
@@ -246,6 +245,7 @@ Namespace T4
                         ' Deltas are printed only from the second call made on the same OS thread.
                         ' D7 pads to at least seven digits: 15625 ticks (1.5625 ms) prints as
                         ' 0015625.
+                        SyncLock mdThreadCPUUsage
                         If mdThreadCPUUsage.ContainsKey(oThread.Id) Then
                             sbStatistics.Append(" ThPTD [t")
                             sbStatistics.Append((oThread.TotalProcessorTime.Ticks - mdThreadCPUUsage(oThread.Id).Item1).ToString("D7"))
@@ -257,6 +257,7 @@ Namespace T4
                         ' Stored after the delta is printed, so the next call on this thread
                         ' measures from this point.
                         mdThreadCPUUsage(oThread.Id) = New Tuple(Of Long, Long)(oThread.TotalProcessorTime.Ticks, oThread.UserProcessorTime.Ticks)
+                        End SyncLock
                         Exit For
                     End If
                 Next
