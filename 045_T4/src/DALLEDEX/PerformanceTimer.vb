@@ -29,7 +29,7 @@ Public Class PerformanceTimer
 
   ReadOnly Property ElapsedMicroseconds As Decimal
     Get
-      Return _stopWatch.ElapsedMilliseconds * 1000
+      Return CDec(_stopWatch.ElapsedTicks) * 1000000D / Stopwatch.Frequency
     End Get
   End Property
 
