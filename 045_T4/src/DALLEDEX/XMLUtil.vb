@@ -468,7 +468,10 @@ Public Class XMLUtil
             Dim code As Integer = AscW(input(i))
             ' Keeps tab, line feed, carriage return and the listed XML character ranges. Every
             ' other character is removed, so the result can be shorter. input must not be Nothing.
-            If code = &H9 OrElse code = &HA OrElse code = &HD OrElse (code >= &H20 AndAlso code <= &HD7FF) OrElse (code >= &HE000 AndAlso code <= &HFFFD) OrElse (code >= &H10000 AndAlso code <= &H10FFFF) Then
+            If Char.IsSurrogatePair(input, i) Then
+                sb.Append(input, i, 2)
+                i += 1
+            ElseIf code = &H9 OrElse code = &HA OrElse code = &HD OrElse (code >= &H20 AndAlso code <= &HD7FF) OrElse (code >= &HE000 AndAlso code <= &HFFFD) OrElse (code >= &H10000 AndAlso code <= &H10FFFF) Then
                 sb.Append(input(i))
             End If
         Next
@@ -508,7 +511,12 @@ Public Class XMLUtil
     Public Shared Sub CopyChildNodes(ByVal poSourceNode As XmlNode, ByVal poDestinationNode As XmlNode)
         If poSourceNode.ChildNodes IsNot Nothing Then
             For Each oChild As XmlNode In poSourceNode.ChildNodes
-                ' Each child is recreated as an element with the same name in the destination
+                ' Non-element children such as text and comments are imported as deep copies.
+                If oChild.NodeType <> XmlNodeType.Element Then
+                    poDestinationNode.AppendChild(poDestinationNode.OwnerDocument.ImportNode(oChild, True))
+                    Continue For
+                End If
+                ' Each element child is recreated as an element with the same name in the destination
                 ' document. Only attributes and nested children are carried over.
                 Dim oDestChild As XmlNode = poDestinationNode.OwnerDocument.CreateNode(XmlNodeType.Element, oChild.Name, "")
                 CopyAttributes(oChild, oDestChild)

@@ -455,13 +455,17 @@ Namespace T4
 #Region "XML String Cleanup"
         ''' <summary>
         ''' Keeps only characters allowed by XML 1.0, that is tab, line feed, carriage return and
-        ''' the listed ranges, so "a" &amp; ChrW(1) &amp; "b" becomes "ab". AscW gives one UTF-16
-        ''' code unit, so surrogate halves (55296 to 57343) are dropped and characters above U+FFFF
-        ''' are removed. Passing Nothing throws.
+        ''' the listed ranges, so "a" &amp; ChrW(1) &amp; "b" becomes "ab". A character above U+FFFF
+        ''' is kept as its surrogate pair; a lone surrogate half is dropped. Passing Nothing throws.
         ''' </summary>
         Public Shared Function StripInvalidChars(ByVal input As String) As String
             Dim sBuilder As New StringBuilder
             For i As Integer = 0 To input.Length - 1
+                If Char.IsSurrogatePair(input, i) Then
+                    sBuilder.Append(input, i, 2)
+                    i += 1
+                    Continue For
+                End If
                 Select Case AscW(input(i))
                     Case 9, 10, 13, 32 To 55295, 57344 To 65533, 65536 To 1114111
                         sBuilder.Append(input(i))
@@ -500,13 +504,17 @@ Namespace T4
             Next
         End Sub
         ''' <summary>
-        ''' Each child is rebuilt as an element with the same name, attributes and children,
-        ''' recursing to the full depth of the tree. The destination must already belong to a
-        ''' document.
+        ''' Each element child is rebuilt as an element with the same name, attributes and children,
+        ''' recursing to the full depth of the tree; text, comment and other children are imported as
+        ''' deep copies. The destination must already belong to a document.
         ''' </summary>
         Public Shared Sub CopyChildNodes(ByVal poSourceNode As XmlNode, ByVal poDestinationNode As XmlNode)
             If (Not poSourceNode.ChildNodes Is Nothing) Then
                 For Each aChild As XmlNode In poSourceNode.ChildNodes
+                    If aChild.NodeType <> XmlNodeType.Element Then
+                        poDestinationNode.AppendChild(poDestinationNode.OwnerDocument.ImportNode(aChild, True))
+                        Continue For
+                    End If
                     Dim aNewChild As XmlNode = poDestinationNode.OwnerDocument.CreateNode(XmlNodeType.Element, aChild.Name, "")
                     CopyAttributes(aChild, aNewChild)
                     CopyChildNodes(aChild, aNewChild)
