@@ -18,7 +18,8 @@ Public Class ZipUtil
       End Using
     Catch ex As Exception
       Tracing.ErrorTrace(String.Format("ZipUtil.UncompressBytes(), Error: {0}", ex))
-      ' Failure gives an empty array, the same result as empty decompressed content.
+      If Not pbIgnoreDataErrors AndAlso TypeOf ex Is InvalidDataException Then Throw
+      ' Any other failure gives an empty array, the same result as empty decompressed content.
       Return {}
     End Try
   End Function
