@@ -293,14 +293,15 @@ Namespace T4
 		End Function
 
 		Private Shared Function GetNonJSONDateTime(psDateTime As String) As DateTime
-			If IsDate(psDateTime) Then
-				Return CDate(psDateTime)
-			ElseIf IsNumeric(psDateTime) Then
-				' A numeric field is read as whole seconds from now and becomes an absolute time
+			If IsNumeric(psDateTime) Then
+				' A numeric field is read as seconds from now and becomes an absolute time
 				' at parse, so the delay fields are never set on read. For example, "30" parsed at
 				' 10:00:00 gives 10:00:30. Text that is neither a date nor a number, such as an
 				' empty field, gives tick 0, which every check in this class treats as unset.
-				Return HighResolutionDateTime.Now.AddSeconds(Convert.ToInt32(psDateTime))
+				Return HighResolutionDateTime.Now.AddSeconds(Convert.ToDouble(psDateTime))
+			ElseIf IsDate(psDateTime) Then
+				' Tested after the number, since a fractional delay such as "1.5" also reads as a date.
+				Return CDate(psDateTime)
 			Else
 				Return New DateTime(0)
 			End If
