@@ -36,6 +36,7 @@ Public Class ActiveMonthDetails
     ''' <remarks>As the introduction of new contracts is handled in a relatively ad-hoc way on many exchanges, </remarks>
     Public Enabled As Boolean = False
 
+    <JsonProperty(DefaultValueHandling:=DefaultValueHandling.Include)>
     Public AlertTradeDays As Int32 = 5
 
     Public IsEventContract As Boolean = False
