@@ -15,6 +15,7 @@ Public Class AutoLiquidateDetails
     ''' </summary>
     ''' <remarks>The minimum and maximum for autoliquidate time before close should be 
     ''' eCBOD:<auto_liquidate_time_before_close>Value<auto_liquidate_time_before_close></remarks>
+    <JsonProperty(DefaultValueHandling:=DefaultValueHandling.Include)>
     Public TimeBeforeClose As TimeSpan = TimeSpan.FromMinutes(15)
 
     ''' <summary>
@@ -41,6 +42,7 @@ Public Class AutoLiquidateDetails
     ''' somebody needs to be aware of it. It would be possible to turn this implementation into something
     ''' which actually occurs after this period, adding instrumentation where we find we have failed to close
     ''' out a position.</remarks>
+    <JsonProperty(DefaultValueHandling:=DefaultValueHandling.Include)>
     Public AlertPeriod As TimeSpan = TimeSpan.FromMinutes(30)
 
     ''' <summary>
@@ -58,8 +60,10 @@ Public Class AutoLiquidateDetails
     ''' components - we cannot provide this level of information yet.</remarks>
     Public PricePerLiquidation As Decimal = 0.0D
 
+    <JsonProperty(DefaultValueHandling:=DefaultValueHandling.Include)>
     Public MaintMarginMultiplier As Decimal = 1D
 
+    <JsonProperty(DefaultValueHandling:=DefaultValueHandling.Include)>
     Public MaxPosition As Int32 = 9999
 
     Public Sub New()
@@ -94,7 +98,8 @@ Public Class AutoLiquidateDetails
         End If
 
         ' DefaultValueHandling.Ignore drops members equal to their type's default (False, 0,
-        ' TimeSpan.Zero), not the initializers here. A new instance gives
+        ' TimeSpan.Zero), not the initializers here, except TimeBeforeClose, AlertPeriod,
+        ' MaintMarginMultiplier and MaxPosition, which are always written. A new instance gives
         ' {"TimeBeforeClose":"00:15:00","AlertPeriod":"00:30:00","MaintMarginMultiplier":1.0,"MaxPosition":9999}.
         Return JsonConvert.SerializeObject(poDetails, Formatting.None, New JsonSerializerSettings() With {
                                            .DefaultValueHandling = DefaultValueHandling.Ignore})
@@ -112,9 +117,9 @@ Public Class AutoLiquidateDetails
             Return Nothing
         End If
 
-        ' Members missing from the text keep their initializer values, so a MaintMarginMultiplier
-        ' or MaxPosition of 0, dropped when written, reads back as 1 or 9999. Malformed JSON
-        ' throws.
+        ' Members missing from the text keep their initializer values, so a TimeBeforeClose,
+        ' AlertPeriod, MaintMarginMultiplier or MaxPosition absent from the text reads back as
+        ' 15 minutes, 30 minutes, 1 or 9999. Malformed JSON throws.
         Return JsonConvert.DeserializeObject(Of AutoLiquidateDetails)(psDetails)
 
     End Function
