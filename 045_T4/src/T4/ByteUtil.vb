@@ -186,11 +186,11 @@ Namespace T4
         End Function
 
         Public Shared Function IntMakeWord(ByVal loWord As Short, ByVal hiWord As Short) As Integer
-            Return CInt(hiWord) << 16 Or (loWord And &H7FFF)
+            Return CInt(hiWord) << 16 Or (CInt(loWord) And &HFFFF)
         End Function
 
         Public Shared Function IntLoWord(ByVal word As Integer) As Short
-            Return CType((word And &H7FFF), Short)
+            Return CType((word << 16) >> 16, Short)
         End Function
 
         Public Shared Function IntHiWord(ByVal word As Integer) As Short
@@ -247,7 +247,7 @@ Namespace T4
 
             Public Sub New(ByVal value As UInt32)
                 Me._Value = value
-                Me._Mask = UInt32.MaxValue >> 1
+                Me._Mask = UInt32.MaxValue
             End Sub
 
             Public Sub New(ByVal value As UInt32, ByVal maskLength As Integer)
