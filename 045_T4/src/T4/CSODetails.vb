@@ -57,7 +57,7 @@ Namespace T4
                 ElseIf sSecondSpreadMonth.EndsWith("ST") OrElse sSecondSpreadMonth.EndsWith("ND") OrElse sSecondSpreadMonth.EndsWith("RD") OrElse sSecondSpreadMonth.EndsWith("TH") Then
                     Dim nQuarters As Integer = 0
                     Integer.TryParse(sSecondSpreadMonth.Substring(0, sSecondSpreadMonth.Length - 2), nQuarters)
-                    SecondMonthDifference = (nQuarters * 2)
+                    SecondMonthDifference = (nQuarters * 3)
                     Exit Sub
                 End If
                 Trace.WriteLine(String.Format("CSODetails::New {0} Unable to parse", psContractDescription), "Error")
