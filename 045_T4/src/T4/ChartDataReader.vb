@@ -1058,31 +1058,31 @@ Namespace T4
                         End If
                     Case ChartDataChange.HeldSettlement
                         If bSaveClearedVolume Then
-                            If poFilter Is Nothing OrElse poFilter.Contains(Me.Time) Then
+                            If poFilter Is Nothing OrElse poFilter.IsEmpty OrElse poFilter.Contains(Me.Time) Then
                                 oDataWriter.SaveHeldSettlement(Me.MarketID, Me.Time.Ticks, poPriceFormatter.ReformatPrice(Me.SettlementHeldPrice, Me.MarketID), poPriceFormatter.ReformatPrice(Me.MinPriceIncrement, Me.MarketID), Me.Decimals, Me.PriceCode, Me.TickValue, Me.VTT, poPriceFormatter.ReformatPrice(Me.MinCabPrice, Me.MarketID))
                             End If
                         End If
                     Case ChartDataChange.ClearedVolume
                         If bSaveClearedVolume Then
-                            If poFilter Is Nothing OrElse poFilter.Contains(Me.Time) Then
+                            If poFilter Is Nothing OrElse poFilter.IsEmpty OrElse poFilter.Contains(Me.Time) Then
                                 oDataWriter.SaveClearedVolume(Me.MarketID, Me.Time.Ticks, Me.ClearedVolume)
                             End If
                         End If
                     Case ChartDataChange.OpenInterest
                         If bSaveClearedVolume Then
-                            If poFilter Is Nothing OrElse poFilter.Contains(Me.Time) Then
+                            If poFilter Is Nothing OrElse poFilter.IsEmpty OrElse poFilter.Contains(Me.Time) Then
                                 oDataWriter.SaveOpenInterest(Me.MarketID, Me.Time.Ticks, Me.OpenInterest)
                             End If
                         End If
                     Case ChartDataChange.VWAP
                         If bSaveClearedVolume Then
-                            If poFilter Is Nothing OrElse poFilter.Contains(Me.Time) Then
+                            If poFilter Is Nothing OrElse poFilter.IsEmpty OrElse poFilter.Contains(Me.Time) Then
                                 oDataWriter.SaveVWAP(Me.MarketID, Me.Time.Ticks, poPriceFormatter.ReformatPrice(Me.VWAPrice, Me.MarketID), poPriceFormatter.ReformatPrice(Me.MinPriceIncrement, Me.MarketID), Me.Decimals, Me.PriceCode, Me.TickValue, Me.VTT, poPriceFormatter.ReformatPrice(Me.MinCabPrice, Me.MarketID))
                             End If
                         End If
                     Case ChartDataChange.RFQ
                         If bSaveClearedVolume Then
-                            If poFilter Is Nothing OrElse poFilter.Contains(Me.Time) Then
+                            If poFilter Is Nothing OrElse poFilter.IsEmpty OrElse poFilter.Contains(Me.Time) Then
                                 oDataWriter.SaveRFQ(Me.MarketID, Me.Time.Ticks, Me.BuySell, Me.Volume)
                             End If
                         End If
@@ -1901,6 +1901,8 @@ Namespace T4
                             If Me.moMktState.MarketDefined Then
                                 Me.moMktState.VWAPrice = Price.FromTicks(Me.moMktState.IMarketConversion, liTicks)
                                 Me.menChange = ChartDataChange.VWAP
+                            Else
+                                Me.menChange = ChartDataChange.None
                             End If
                         Else
                             Me.mbEof = True
@@ -2115,6 +2117,8 @@ Namespace T4
                                     End If
                                 Next
                                 Me.moMktState.OrderVolumes = ordervolumes.ToArray()
+                            ElseIf Me.moMktState.OrderVolumes IsNot Nothing AndAlso Me.moMktState.OrderVolumes.Length > 0 Then
+                                Me.moMktState.OrderVolumes = New Integer() {}
                             End If
                         Else
                             Me.mbEof = True
