@@ -113,6 +113,7 @@ Public MustInherit Class ChartDataWriter
 		End If
 		
 		moMarketState = New Dictionary(Of String, ChartDataState)()
+		moMktState = Nothing
 		mbSOF = False
 	End Sub
 	
