@@ -433,12 +433,13 @@ Public Class ChartDataWriterBin
 			Dim lQuoteChangeStream As MemoryStream
 			Dim lQuoteChangeWriter As BinaryWriter
 
-			intBidPrice = pBidPrice.RoundDown(lMktState.IMarketConversion).ToTicks(lMktState.IMarketConversion)
-			intOfferPrice = pOfferPrice.RoundDown(lMktState.IMarketConversion).ToTicks(lMktState.IMarketConversion)
 			If lMktState.BidPrice <> pBidPrice OrElse lMktState.OfferPrice <> pOfferPrice _
 			  OrElse lMktState.BidImpliedVolume <> pBidImpliedVolume OrElse lMktState.OfferImpliedVolume <> pOfferImpliedVolume Then
 
 				CheckForDataChange(lMktState, pMinPriceIncrement, pDecimals, pPriceCode, pTickValue, pVTT, pMinCabPrice)
+
+				intBidPrice = pBidPrice.RoundDown(lMktState.IMarketConversion).ToTicks(lMktState.IMarketConversion)
+				intOfferPrice = pOfferPrice.RoundDown(lMktState.IMarketConversion).ToTicks(lMktState.IMarketConversion)
 
 				' The bid delta is in Numerator steps against the last bid sent in tick form. It
 				' uses the same up/down split as trades, and 0 uses op 51.
