@@ -111,9 +111,9 @@ Public Class DateTimeDisplay
             Return dt
         End If
 
-        ' The source zone follows the stored value's Kind: Utc converts from UTC, while Local and
-        ' Unspecified convert from the machine's local zone.
-        Return TimeZoneInfo.ConvertTime(dt, info)
+        ' The stored value is platform time, so it converts from the platform zone into the
+        ' machine's local zone, whatever its Kind.
+        Return TimeZoneInfo.ConvertTime(DateTime.SpecifyKind(dt, DateTimeKind.Unspecified), info, TimeZoneInfo.Local)
     End Function
 
 End Class
