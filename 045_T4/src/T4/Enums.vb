@@ -60,7 +60,7 @@ Namespace T4
         ''' <summary>
         ''' User agreements were accepted
         ''' </summary>
-        LegalDocAccepted
+        LegalDocAccepted = 5
 
         ''' <summary>
         ''' User was removed from a role in SIMEX trading
@@ -72,7 +72,7 @@ Namespace T4
         ''' </summary>
         PnLEOD
 
-        IncomingCashAccepted
+        IncomingCashAccepted = 3
 
         DataChanged
 
