@@ -30,6 +30,7 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
             moWaitHandle.Set()
             ThreadUtil.StopThread(moThread)
         End If
+        moWaitHandle.Close()
     End Sub
 
     Public Overrides Sub Dispose()
@@ -44,6 +45,7 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
             moWaitHandle.Set()
             ThreadUtil.StopThread(moThread)
         End If
+        moWaitHandle.Close()
 
     End Sub
 

@@ -34,6 +34,7 @@ Public Class EventQueueLockFreeThread(Of T As Class)
             moWaitHandle.Set()
             ThreadUtil.StopThread(moThread)
         End If
+        moWaitHandle.Close()
     End Sub
 
     Public Overrides Sub Dispose()
@@ -48,6 +49,7 @@ Public Class EventQueueLockFreeThread(Of T As Class)
             moWaitHandle.Set()
             ThreadUtil.StopThread(moThread)
         End If
+        moWaitHandle.Close()
     End Sub
 
     ''' <summary>
