@@ -96,10 +96,11 @@ Inherits EventQueue(Of T)
             ' Swapping hands the callback a list that Enqueue no longer writes to.
             moList = New List(Of T)
             '### callback with msgs
+            mbAsyncThread = True
             moCallbacks.Invoke(loTempList)
             ' Stays True until CallbackComplete, so later messages wait instead of nesting a
             ' second callback.
-            Return True
+            Return mbAsyncThread
         End If
         ' Nothing to deliver, so the in-flight mark is cleared.
         Return False
