@@ -107,10 +107,11 @@ Inherits EventQueue
             ' meanwhile go to the new list.
             moList = New ArrayList
             '### callback with msgs
+            mbAsyncThread = True
             moCallbacks.Invoke(loTempList)
             ' True marks a batch as in flight. Until CallbackComplete runs, Enqueue only adds to
-            ' the list.
-            Return True
+            ' the list. CallbackComplete may already have run inside the callback.
+            Return mbAsyncThread
         End If
         ' False on an empty list clears the in-flight mark, so the next Enqueue delivers at once.
         Return False
