@@ -449,7 +449,7 @@ Namespace T4
         ApprovedLiquidationFee
         <Description("Liquidation Fees For Order Submitted By Account Handler Backoffice Unavailable")>
         ApprovedLiquidationFeeBackOfficeUnavailable
-        <Description("Back Office Liquidation Fee Success")>
+        <Description("Back Office Liquidation Fee Initiated")>
         BackOfficeLiquidationFeeInitiated
         <Description("Back Office Liquidation Fee Success")>
         BackOfficeLiquidationFeeSuccess
