@@ -104,12 +104,17 @@ Public Class FileUtil
 	            ' Takes the drive letter and colon to match the Win32_LogicalDisk Name; for
 	            ' example, "c:\logs" becomes "C:". A UNC path gives "\\" and matches no disk.
 	            Dim sDrive As String = UCase(Left(psDisk, 2))
-	            Dim moCol As ManagementObjectCollection = New ManagementClass("Win32_LogicalDisk").GetInstances()
-	            For Each mo As ManagementObject In moCol
-	                If CStr(mo("Name")) = sDrive Then
-	                    Return CDec(CULng(mo("FreeSpace")).ToString())
-	                End If
-	            Next
+	            Using mc As New ManagementClass("Win32_LogicalDisk")
+	                Using moCol As ManagementObjectCollection = mc.GetInstances()
+	                    For Each mo As ManagementObject In moCol
+	                        Using mo
+	                            If CStr(mo("Name")) = sDrive Then
+	                                Return CDec(CULng(mo("FreeSpace")).ToString())
+	                            End If
+	                        End Using
+	                    Next
+	                End Using
+	            End Using
 	            Trace.WriteLine(String.Format("FileUtil::GetDiskSpace Drive not found: {0}", psDisk), "Error")
 	            Return -2
 	        Catch ex As Exception

@@ -107,18 +107,22 @@ Namespace T4
                 ' Only the first two characters are matched, so "d:\logs" becomes "D:". A UNC path
                 ' matches no drive and gives -2.
                 Dim sDisk As String = UCase(Left(psDisk, 2))
-                Dim oLogical As New ManagementClass("Win32_LogicalDisk")
-                Dim oInstances As ManagementObjectCollection = oLogical.GetInstances
-                For Each oDisk As ManagementObject In oInstances
+                Using oLogical As New ManagementClass("Win32_LogicalDisk")
+                    Using oInstances As ManagementObjectCollection = oLogical.GetInstances
+                        For Each oDisk As ManagementObject In oInstances
+                            Using oDisk
 
-                    If CStr(oDisk("Name")) = sDisk Then
-                        ' FreeSpace is a WMI uint64 in bytes, converted to Decimal through its
-                        ' string form.
-                        Dim decSpace As Decimal = CType(CType(oDisk("FreeSpace"), UInt64).ToString, Decimal)
-                        Return decSpace
-                    End If
+                                If CStr(oDisk("Name")) = sDisk Then
+                                    ' FreeSpace is a WMI uint64 in bytes, converted to Decimal through its
+                                    ' string form.
+                                    Dim decSpace As Decimal = CType(CType(oDisk("FreeSpace"), UInt64).ToString, Decimal)
+                                    Return decSpace
+                                End If
 
-                Next
+                            End Using
+                        Next
+                    End Using
+                End Using
                 Trace.WriteLine(String.Format("FileUtil::GetDiskSpace Drive not found: {0}", psDisk), "Error")
                 ' -2 means the drive was not found and -1 means the query failed. The caller
                 ' treats any negative value as unknown.
