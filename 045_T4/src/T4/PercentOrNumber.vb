@@ -93,6 +93,9 @@ Namespace T4
         End Function
 
         Public Overrides Function GetHashCode() As Integer
+            If Not Me.HasValue Then
+                Return 0
+            End If
             Return Me.msText.GetHashCode()
         End Function
 
@@ -152,9 +155,9 @@ Namespace T4
                         ' Restores the marker from the entry name, so every non-percentage comes
                         ' back with "N". An instance written without a value has no entry and
                         ' reads back with no value.
-                        msText = "%" & Convert.ToString(lEntry.Value)
+                        msText = "%" & Convert.ToString(lEntry.Value, CultureInfo.InvariantCulture)
                     Case "n"
-                        msText = "N" & Convert.ToString(lEntry.Value)
+                        msText = "N" & Convert.ToString(lEntry.Value, CultureInfo.InvariantCulture)
 
                 End Select
             Next
