@@ -374,10 +374,10 @@ Namespace T4
         ''' <param name="psValue">The price (invariantly formatted) to convert to a <typeparamref name="Price"/></param>
         Public Shared Function FromString(psValue As String) As Price?
             Dim ldecValue As Decimal = Nothing
-            ' NumberStyles.Any with no provider parses in the current culture and accepts signs,
-            ' group separators, currency symbols and exponents. Nothing, or text that fails to
-            ' parse, gives Nothing.
-            If Decimal.TryParse(psValue, NumberStyles.Any, Nothing, ldecValue) Then
+            ' NumberStyles.Any with the invariant provider parses independently of the current
+            ' culture and accepts signs, group separators, currency symbols and exponents.
+            ' Nothing, or text that fails to parse, gives Nothing.
+            If Decimal.TryParse(psValue, NumberStyles.Any, NumberFormatInfo.InvariantInfo, ldecValue) Then
                 Return New Price(ldecValue)
             Else
                 Return Nothing
@@ -740,7 +740,7 @@ Namespace T4
                         Return ToDisplay(poMarket, poPrice)
                     End If
                 Case Else
-                    Return ToDisplay(poMarket, poPrice)
+                    Return ToDisplay(poMarket, poPrice, penPriceDisplay)
             End Select
         End Function
 
@@ -758,7 +758,7 @@ Namespace T4
                         Return ToDisplay(poMarket, poPrice)
                     End If
                 Case Else
-                    Return ToDisplay(poMarket, poPrice)
+                    Return ToDisplay(poMarket, poPrice, penPriceDisplay)
             End Select
         End Function
 
@@ -839,7 +839,7 @@ Namespace T4
             Dim liDecimals As Integer = GetDisplayDecimals(poMarket, penPriceDisplay)
             ' The cabinet check compares exact values, so only a price equal to MinCabPrice keeps
             ' all its digits.
-            Dim blIsCab As Boolean = poMarket.MinCabPrice.HasValue AndAlso poMarket.MinCabPrice.Value = pdecValue
+            Dim blIsCab As Boolean = poMarket IsNot Nothing AndAlso poMarket.MinCabPrice.HasValue AndAlso poMarket.MinCabPrice.Value = pdecValue
             ' Each price code turns the price into a digit layout before formatting. Any code
             ' other than "" or "0" is formatted with 0 base display decimals.
             Select Case lsPriceCode.ToUpper
@@ -1965,6 +1965,7 @@ Namespace T4
             If pDenominator = 2 Then Return 1
             If pDenominator = 4 Then Return 2
             If pDenominator = 8 Then Return 3
+            If pDenominator = 16 Then Return 4
             If pDenominator = 32 Then Return 5
             If pDenominator = 64 Then Return 6
             If pDenominator = 128 Then Return 7
