@@ -55,7 +55,9 @@ Public Class RandomArrayList(Of T As Class)
 
     Public Function Remove(ByVal item As T) As Boolean Implements System.Collections.Generic.ICollection(Of T).Remove
         Dim liIndex As Integer = moSorted.IndexOfValue(item)
+        If liIndex < 0 Then Return False
         moSorted.RemoveAt(liIndex)
+        Return True
     End Function
 
     Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of T) Implements System.Collections.Generic.IEnumerable(Of T).GetEnumerator
@@ -82,7 +84,7 @@ Public Class RandomArrayList(Of T As Class)
             Return moSorted.Values(index)
         End Get
         Set(ByVal value As T)
-            moSorted.Values(index) = value
+            moSorted(moSorted.Keys(index)) = value
         End Set
     End Property
 
