@@ -96,7 +96,7 @@ Public Class ResourceManager
 
     Public Shared ReadOnly Property IsTestLanguage As Boolean
         Get
-            Return moCurrentCulture.Name = TestLanguage
+            Return String.Equals(moCurrentCulture.Name, TestLanguage, StringComparison.OrdinalIgnoreCase)
         End Get
     End Property
 
@@ -321,7 +321,7 @@ Public Class ResourceManager
                 Dim oLanguages As New Dictionary(Of String, String)
                 ' A repeated Language value makes Add throw, and the catch then returns Nothing so
                 ' the web list is tried.
-                For Each oChild As Xml.XmlNode In oDocument.FirstChild.ChildNodes
+                For Each oChild As Xml.XmlNode In oDocument.DocumentElement.ChildNodes
                     Dim sLanguage As String = XMLUtil.GetAttribute(oChild, "Language", "")
                     If Not String.IsNullOrWhiteSpace(sLanguage) Then
                         oLanguages.Add(sLanguage, sLanguage)
@@ -348,7 +348,7 @@ Public Class ResourceManager
                 odoc.XmlResolver = Nothing
                 odoc.Load(oStream)
                 Dim oLanguages As New Dictionary(Of String, String)
-                For Each oChild As Xml.XmlNode In odoc.FirstChild.ChildNodes
+                For Each oChild As Xml.XmlNode In odoc.DocumentElement.ChildNodes
                     Dim sLanguage As String = XMLUtil.GetAttribute(oChild, "Language", "")
                     If Not String.IsNullOrEmpty(sLanguage) Then
                         oLanguages.Add(sLanguage, sLanguage)
