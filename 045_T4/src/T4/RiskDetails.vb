@@ -164,7 +164,7 @@ Namespace T4
       If pdecValue = pdecDefault Then
         Return ""
       Else
-        Return String.Format("{0}={1};", psKey, pdecValue)
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0}={1};", psKey, pdecValue)
       End If
     End Function
 
