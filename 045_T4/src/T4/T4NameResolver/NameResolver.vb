@@ -47,6 +47,10 @@ Public Class NameResolver
     End Sub
 
     Friend Function NextIPAddress() As IPAddress
+      If Me.IPAddresses.Length = 0 Then
+        Return Nothing
+      End If
+      SyncLock Me
       Me._currentIndex += 1
       ' Wraps round-robin. With three addresses, successive calls return indexes 0, 1, 2, 0, 1 and
       ' so on.
@@ -54,6 +58,7 @@ Public Class NameResolver
         Me._currentIndex = 0
       End If
       Return Me.IPAddresses(Me._currentIndex)
+      End SyncLock
     End Function
   End Class
 
