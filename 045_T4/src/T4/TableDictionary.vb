@@ -62,7 +62,7 @@ Public Class TableDictionary(Of TKey1, TKey2, TValue)
     Public Function Remove(ByVal key1 As TKey1) As Boolean
         Dim loDict2 As Dictionary(Of TKey2, TValue) = Nothing
         If moRows.TryGetValue(key1, loDict2) Then
-            moRows.Remove(key1)
+            Return moRows.Remove(key1)
         End If
     End Function
 
@@ -70,7 +70,7 @@ Public Class TableDictionary(Of TKey1, TKey2, TValue)
         Dim loDict2 As Dictionary(Of TKey2, TValue) = Nothing
         If moRows.TryGetValue(key1, loDict2) Then
             ' The row stays even when its last key2 is removed, and IsEmpty counts rows only.
-            loDict2.Remove(key2)
+            Return loDict2.Remove(key2)
         End If
     End Function
 
