@@ -157,7 +157,7 @@ Public Class TradingSchedule
         End Sub
 
         Friend Function ToPackedString(ByVal pdTradeDate As DateTime) As String
-            Return String.Format("{0}={1},", CInt(Mode), Convert.ToDecimal(Time.Subtract(pdTradeDate).Ticks, Globalization.NumberFormatInfo.InvariantInfo) / TickMultiplier)
+            Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0}={1},", CInt(Mode), Convert.ToDecimal(Time.Subtract(pdTradeDate).Ticks, Globalization.NumberFormatInfo.InvariantInfo) / TickMultiplier)
         End Function
 
         Public Function CompareTo(ByVal other As SessionEvent) As Integer Implements System.IComparable(Of SessionEvent).CompareTo
