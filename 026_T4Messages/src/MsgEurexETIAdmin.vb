@@ -722,7 +722,7 @@ Partial Public Class MsgEurexETIUserLogoutNotification
         Dim doc As XmlDocument = New XmlDocument()
         Dim node As XmlNode = doc.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
         doc.AppendChild(node)
-        TraceRequestHeader(node)
+        TraceNotifHeader(node)
         XMLUtil.SaveAttribute(node, "Username", Username)
         XMLUtil.SaveAttribute(node, "UserStatus", UserStatus)
         XMLUtil.SaveAttribute(node, "VarText", VarText)

@@ -516,7 +516,7 @@ Public Class MsgEurexETIUserLogoutNotification
                     ' Convert.ToUInt16 throws OverflowException when VarText is longer than
                     ' 65535 characters, so the 2000 cap below is never reached for such text.
                     lsuVarTextSize = Convert.ToUInt16(VarText.Length)
-                    lsuVarTextSize += Convert.ToUInt16(lsuVarTextSize Mod 8)    ' use chars instead of objects for VariableText. > only VarText must be adjustet
+                    lsuVarTextSize += Convert.ToUInt16((8 - lsuVarTextSize Mod 8) Mod 8)    ' use chars instead of objects for VariableText. > only VarText must be adjustet
                     ' Whatever the length of VarText, the counter written never exceeds 2000.
                     lsuVarTextSize = Math.Min(lsuVarTextSize, Convert.ToUInt16(2000))
                 End If
@@ -534,7 +534,7 @@ Public Class MsgEurexETIUserLogoutNotification
                 lsuVarTextSize = 0
                 If VarText IsNot Nothing Then
                     lsuVarTextSize = Convert.ToUInt16(VarText.Length)
-                    lsuVarTextSize += Convert.ToUInt16(lsuVarTextSize Mod 8)    ' use chars instead of objects for VariableText. > only VarText must be adjustet
+                    lsuVarTextSize += Convert.ToUInt16((8 - lsuVarTextSize Mod 8) Mod 8)    ' use chars instead of objects for VariableText. > only VarText must be adjustet
                     lsuVarTextSize = Math.Min(lsuVarTextSize, Convert.ToUInt16(2000))
                 End If
                 ETIWriteUInt32(lbwWriter, Username)
@@ -599,7 +599,7 @@ Public Class MsgEurexETIUserLogoutNotification
         lxnMessageNode = lxdMessageDoc.CreateNode(XmlNodeType.Element, MessageType.ToString, "")
         lxdMessageDoc.AppendChild(lxnMessageNode)
 
-        TraceRequestHeader(lxnMessageNode)
+        TraceNotifHeader(lxnMessageNode)
 
         XMLUtil.SaveAttribute(lxnMessageNode, "Username", Username)
         XMLUtil.SaveAttribute(lxnMessageNode, "UserStatus", UserStatus)
