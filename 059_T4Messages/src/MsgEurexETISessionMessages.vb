@@ -544,7 +544,7 @@ Public Class MsgEurexETISessionLogoutNotification
                     ' Convert.ToUInt16 throws OverflowException for text longer than 65535
                     ' characters, before the cap below is applied.
                     luMessageLength = Convert.ToUInt16(VarText.Length)
-                    luMessageLength += Convert.ToUInt16(luMessageLength Mod 8)
+                    luMessageLength += Convert.ToUInt16((8 - luMessageLength Mod 8) Mod 8)
                     ' The counter is never above 2000, so text longer than that is written
                     ' with a width of 2000.
                     luMessageLength = Math.Min(luMessageLength, Convert.ToUInt16(2000))
@@ -565,7 +565,7 @@ Public Class MsgEurexETISessionLogoutNotification
                 Dim luMessageLength As UInt16 = 0
                 If Not (VarText Is Nothing) Then
                     luMessageLength = Convert.ToUInt16(VarText.Length)
-                    luMessageLength += Convert.ToUInt16(luMessageLength Mod 8)
+                    luMessageLength += Convert.ToUInt16((8 - luMessageLength Mod 8) Mod 8)
                     luMessageLength = Math.Min(luMessageLength, Convert.ToUInt16(2000))
                 End If
 
