@@ -1146,9 +1146,6 @@ Public Class MsgFIXMarketDefinition
                     Next
                 End If
 
-                'factor 100
-                AddTag(sString, "561", RoundLot, True)
-
                 If AuctionTypeRules.Count > 0 Then
                     AddTag(sString, "2548", AuctionTypeRules.Count)
 
@@ -1295,9 +1292,6 @@ Public Class MsgFIXMarketDefinition
                         AddTag(sString, "1242", flexRule.FlexProductEligibilityIndicator)
                     Next
                 End If
-
-                'factor 100
-                AddTag(sString, "561", RoundLot, True)
 
                 If AuctionTypeRules.Count > 0 Then
                     AddTag(sString, "2548", AuctionTypeRules.Count)
@@ -1474,9 +1468,6 @@ Public Class MsgFIXMarketDefinition
                     Next
                 End If
 
-                'factor 100
-                AddTag(sString, "561", RoundLot, True)
-
                 If AuctionTypeRules.Count > 0 Then
                     AddTag(sString, "2548", AuctionTypeRules.Count)
 
@@ -1643,9 +1634,6 @@ Public Class MsgFIXMarketDefinition
                         AddTag(sString, "1242", flexRule.FlexProductEligibilityIndicator)
                     Next
                 End If
-
-                'factor 100
-                AddTag(sString, "561", RoundLot, True)
 
                 If AuctionTypeRules.Count > 0 Then
                     AddTag(sString, "2548", AuctionTypeRules.Count)

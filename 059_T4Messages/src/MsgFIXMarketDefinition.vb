@@ -1018,7 +1018,6 @@ Public Class MsgFIXMarketDefinition : Inherits MsgFIXBase
                         AddTag(oSB, "1242", oGroup.FlexProductEligibilityIndicator, False)
                     Next
                 End If
-                AddTag(oSB, "561", Me.RoundLot)
 
                 If Me.AuctionTypeRules.Count > 0 Then
                     AddTag(oSB, "2548", Me.AuctionTypeRules.Count, False)
@@ -1146,7 +1145,6 @@ Public Class MsgFIXMarketDefinition : Inherits MsgFIXBase
                         AddTag(oSB, "1242", oGroup.FlexProductEligibilityIndicator, False)
                     Next
                 End If
-                AddTag(oSB, "561", Me.RoundLot)
 
                 If Me.AuctionTypeRules.Count > 0 Then
                     AddTag(oSB, "2548", Me.AuctionTypeRules.Count, False)
