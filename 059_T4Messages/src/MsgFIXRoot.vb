@@ -52,7 +52,7 @@ Public MustInherit Class MsgFIXRoot : Inherits Message
                 sTemp = sFIXMessage(iIndex)
                 ' A trailing SOH leaves an empty last element, which is skipped here.
                 If Not String.IsNullOrEmpty(sTemp) Then
-                    sTagValue = sTemp.Split("="c)
+                    sTagValue = sTemp.Split(New Char() {"="c}, 2)
                     ' A non-numeric tag, or a field without '=', throws here. The catch below
                     ' logs and rethrows it.
                     ProcessTagValue(Convert.ToInt32(sTagValue(0)), sTagValue(1))
