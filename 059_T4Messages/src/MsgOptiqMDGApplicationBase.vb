@@ -54,9 +54,9 @@ Public MustInherit Class MsgOptiqMDGApplicationBase
         For liPos = 0 To lsParts.Length - 1
             ' Parts that are exactly "nul" are dropped without being parsed.
             If lsParts(liPos) <> sEmptyField Then
-                ' Only the text between the first and second "=" is kept, so a value that itself
-                ' contains "=" is cut short.
-                lsVals = lsParts(liPos).Split("="c)
+                ' Only the first "=" separates the tag from the value, so a value that itself
+                ' contains "=" is kept whole.
+                lsVals = lsParts(liPos).Split(New Char() {"="c}, 2)
 
                 ' Empty parts, such as the one after a trailing delimiter, are skipped here.
                 If lsVals.Length > 0 AndAlso Not String.IsNullOrWhiteSpace(lsVals(0)) Then
