@@ -82,6 +82,7 @@ Public MustInherit Class BaseSSLConnection
     ' The server expects to provide a socket when it calls us back on a new connection using its AcceptConnect wrappers
     Protected Overrides Sub OnConnectRequest()
         If Not mbConnecting Then
+            Dim loProxySocket As Socket = Nothing
             Try
                 mbConnecting = True
 
@@ -126,7 +127,7 @@ Public MustInherit Class BaseSSLConnection
 
                     If goSwitchTrace.TraceInfo Then Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Connecting to Proxy Server: " & loProxyURI.Host & ":" & loProxyURI.Port, "T4Connection")
 
-                    Dim loProxySocket As Socket = New Socket(loProxyIPAddress.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
+                    loProxySocket = New Socket(loProxyIPAddress.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
                     SetSocketOptions(loProxySocket)
                     loProxySocket.Connect(loProxyIPEndpoint)
 
@@ -165,6 +166,7 @@ Public MustInherit Class BaseSSLConnection
                     Else
                         Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Connection Failed", "Error")
 
+                        loProxySocket.Close()
                         RaiseDisconnectedThread("Connection Failed")
                         mbConnecting = False
                     End If
@@ -172,6 +174,7 @@ Public MustInherit Class BaseSSLConnection
                 End If
             Catch ex As Exception
                 Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Error: " & ex.ToString, "Error")
+                If Not loProxySocket Is Nothing AndAlso Not loProxySocket Is moSocket Then loProxySocket.Close()
                 RaiseDisconnectedThread("Error: " & ex.Message)
                 mbConnecting = False
             End Try
