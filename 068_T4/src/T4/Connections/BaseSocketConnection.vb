@@ -336,7 +336,7 @@ Namespace T4.Connections
         SendComplete(True)
 
       Catch loOutOfMemoryEx As OutOfMemoryException
-        Trace.WriteLine(String.Format("BaseSocketConnection::Socket_Write {0} BytesWritten: {1}, Error: {3}", GetDescription(), iBytesWritten, loOutOfMemoryEx.ToString), "EMail")
+        Trace.WriteLine(String.Format("BaseSocketConnection::Socket_Write {0} BytesWritten: {1}, Error: {2}", GetDescription(), iBytesWritten, loOutOfMemoryEx.ToString), "EMail")
         RaiseDisconnected("Socket_Written Error: " & loOutOfMemoryEx.Message)
       Catch loObjEx As ObjectDisposedException
         RaiseDisconnected("Socket_Write Error: " & loObjEx.Message)
