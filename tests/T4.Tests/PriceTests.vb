@@ -31,4 +31,10 @@ Public Class PriceTests
         Assert.Equal(4512.25D, Decimal.Parse(lsText, Globalization.CultureInfo.CurrentCulture))
         Assert.Equal(a, Price.FromDisplay(Market, lsText).Value)
     End Sub
+
+    <Fact>
+    Public Sub PowerOfTwoDenominators_GiveTheirFractionDigits()
+        ' 1/16 = 0.0625 has 4 digits, like 1/8 = 0.125 has 3 and 1/32 = 0.03125 has 5.
+        Assert.Equal(New Integer() {3, 4, 5}, {8, 16, 32}.Select(Function(d) Price.DenominatorToDecimals(d)).ToArray())
+    End Sub
 End Class
