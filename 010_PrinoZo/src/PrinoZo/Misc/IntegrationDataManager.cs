@@ -47,6 +47,12 @@ internal static class IntegrationDataManager
             PrinoZo.Log(apiEx.GetMessageRecursive());
             error = apiEx.ToAMHttpResponseError();
         }
+        catch (OperationCanceledException ex) when (ex.InnerException is not TimeoutException)
+        {
+            // A request cancelled by its token (Disconnect cancels the background ones) did not fail and is not
+            // logged; a timeout (a TimeoutException inside) is.
+            error = ex.ToAMHttpResponseError();
+        }
         catch (Exception ex)
         {
             PrinoZo.Log(ex.GetMessageRecursive());
