@@ -44,19 +44,14 @@ Public Class MsgFIXConfirmationAck
     Protected Overrides Function BuildMessageBytes() As Byte()
         Dim lsbMessageData As New StringBuilder
         lsbMessageData.Append(BaseBuildMessage())
-        AppendTag(lsbMessageData, FIXUtil.FIXTAG.ConfirmID, ConfirmID)
-        AppendTag(lsbMessageData, FIXUtil.FIXTAG.TradeDate, TradeDate)
-        AppendTag(lsbMessageData, FIXUtil.FIXTAG.TransactionTime, TransactionTime)
-        AppendTag(lsbMessageData, FIXUtil.FIXTAG.AffirmStatus, AffirmStatus)
-        AppendTag(lsbMessageData, FIXUtil.FIXTAG.ConfirmRejReason, ConfirmationRejReason)
-        AppendTag(lsbMessageData, FIXUtil.FIXTAG.Text, Text)
+        AddTag(lsbMessageData, FIXUtil.FIXTAG.ConfirmID, ConfirmID, True)
+        AddTag(lsbMessageData, FIXUtil.FIXTAG.TradeDate, TradeDate, True)
+        AddTag(lsbMessageData, FIXUtil.FIXTAG.TransactionTime, TransactionTime, True)
+        AddTag(lsbMessageData, FIXUtil.FIXTAG.AffirmStatus, AffirmStatus, True)
+        AddTag(lsbMessageData, FIXUtil.FIXTAG.ConfirmRejReason, ConfirmationRejReason, True)
+        AddTag(lsbMessageData, FIXUtil.FIXTAG.Text, Text, True)
         Return System.Text.Encoding.ASCII.GetBytes(lsbMessageData.ToString)
     End Function
-
-    Private Sub AppendTag(ByVal psbData As StringBuilder, ByVal piTag As Integer, ByVal psValue As String)
-        If String.IsNullOrEmpty(psValue) Then Return
-        psbData.Append(piTag.ToString()).Append("="c).Append(psValue).Append(Chr(1))
-    End Sub
 
     ''' <summary>
     ''' Base-class tags are tried first, so a tag the base claims never reaches these cases. Any
