@@ -283,8 +283,13 @@ Namespace T4.Connections
         If moFileStream IsNot Nothing Then
           moFileStream.Flush()
           moFileStream.Close()
-          If msFilename <> "" Then IO.File.Move(msPath + msFilename, msPath + lsNewFilename)
-          msFilename = lsNewFilename
+          moFileStream = Nothing
+          Try
+            If msFilename <> "" Then IO.File.Move(msPath + msFilename, msPath + lsNewFilename)
+            msFilename = lsNewFilename
+          Catch ex As Exception
+            Trace.WriteLine("ConnectionLog::Rename Error: " + ex.ToString(), "Error")
+          End Try
           moFileStream = New IO.FileStream(msPath + msFilename, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
         End If
       Catch ex As Exception
@@ -317,7 +322,12 @@ Namespace T4.Connections
             Dim sourcePath = System.IO.Path.Combine(msPath, msFilename)
             Dim destinationPath As String = sourcePath + ".t4zip"
 
-            ' FileMode.Create overwrites an existing zip of the same name.
+            ' An existing zip of the same name is kept; a numbered name is used instead.
+            Dim liIndex As Integer = 1
+            While System.IO.File.Exists(destinationPath)
+              destinationPath = sourcePath + "." + liIndex.ToString() + ".t4zip"
+              liIndex += 1
+            End While
             Using archive As System.IO.Compression.ZipArchive = New System.IO.Compression.ZipArchive(New System.IO.FileStream(destinationPath, System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None), System.IO.Compression.ZipArchiveMode.Create)
               archive.CreateEntryFromFile(sourcePath, System.IO.Path.GetFileName(msFilename))
             End Using
