@@ -61,8 +61,8 @@ Namespace T4.Connections
                         End If
                         Return False
                     Else
-                        ' A negative size makes ReadBytes throw, and the outer Catch turns that
-                        ' into False.
+                        ' A negative size makes ReadBytes throw, and the outer Catch drops the
+                        ' link.
                         lbBytes = loReader.ReadBytes(liSize)
                         If lbBytes.Length < liSize Then
                             If goSwitchTrace.TraceVerbose Then
@@ -109,10 +109,11 @@ Namespace T4.Connections
                         End If
                     End If
                 End If
-                ' True means one frame was consumed. Every False path, including any exception,
-                ' stops processing for now.
+                ' True means one frame was consumed. Every False path stops processing for now;
+                ' an exception also drops the link.
                 Return True
             Catch ex As Exception
+                StandardDisconnectOnError("SSLConnection::ProcessBufferImp", "Error", ex)
                 Return False
             End Try
         End Function
@@ -190,7 +191,7 @@ Namespace T4.Connections
                     lsCert = System.Windows.Forms.Application.StartupPath & lsCert
                 End If
                 ' A missing file is logged, but listening still goes ahead. Socket_Accept then
-                ' builds no connection for accepted sockets.
+                ' builds no connection and closes each accepted socket.
                 If System.IO.File.Exists(lsCert) Then
                     If lsPass <> "" Then
                         moCertificate = New X509Certificate(lsCert, lsPass)
@@ -268,6 +269,7 @@ Namespace T4.Connections
                             RaiseConnection(loNewCon)
                         Else
                             Trace.WriteLine("SSLConnectionRawSvr::Socket_Accept No Certificate is loaded", "Error")
+                            loSocket.Close()
                         End If
                     Else
                         Trace.WriteLine("SSLConnectionRawSvr::Socket_Accept No Socket was obtained", "Error")
@@ -385,6 +387,7 @@ Namespace T4.Connections
                             RaiseConnection(loNewCon)
                         Else
                             Trace.WriteLine("SSLConnectionSvr::Socket_Accept No Certificate is loaded", "Error")
+                            loSocket.Close()
                         End If
                     Else
                         Trace.WriteLine("SSLConnectionSvr::Socket_Accept No Socket was obtained", "Error")
