@@ -89,7 +89,7 @@ Namespace T4.Connections
             For Each oItem In moList
                 ' Keys are lower-cased, so a provider name from BestInternetProvider matches only
                 ' when it is in lower case.
-                Dim oIPName As String = oItem.Item("InternetProvider").ToLower
+                Dim oIPName As String = If(oItem.Item("InternetProvider"), "").ToLower
                 Dim oIPList As RandomArrayList(Of ConnectionSvrConfiguration.ConnectionServer) = Nothing
                 If oDict.TryGetValue(oIPName, oIPList) = False Then
                     oIPList = New RandomArrayList(Of ConnectionSvrConfiguration.ConnectionServer)
