@@ -20,6 +20,7 @@ Namespace T4.Connections
         Private menState As ConnectionSvrState
         Private moTimer As System.Threading.Timer ' Checks if we should be listening.
         Private mbShouldBeListening As Boolean = False
+        Private moLock As New Object ' Serialises timer ticks with StopListening.
 
         Public Sub New(ByVal poConfig As ConnectionSvrConfiguration)
             moConfig = poConfig
@@ -77,6 +78,7 @@ Namespace T4.Connections
         ''' </summary>
         Private Sub OnTimer(ByVal state As Object)
             ' Were any not listening
+            SyncLock moLock
             If mbShouldBeListening = True Then
                 Dim nConnected As Integer = 0
                 Dim nNotConnected As Integer = 0
@@ -105,11 +107,13 @@ Namespace T4.Connections
                 ' nothing.
                 menState = ConnectionSvrState.Closing
             End If
+            End SyncLock
         End Sub
 
         Public Sub StopListening()
             ' The flag is cleared before the timer is disposed so that a later tick does not start
             ' the servers again.
+            SyncLock moLock
             mbShouldBeListening = False
             If moTimer IsNot Nothing Then
                 moTimer.Dispose()
@@ -124,6 +128,7 @@ Namespace T4.Connections
             ' After a stop the state stays Closing, and nothing in this class moves it on to
             ' Closed.
             menState = ConnectionSvrState.Closing
+            End SyncLock
         End Sub
 
         Default Public ReadOnly Property Item(ByVal index As Integer) As ConnectionSvr
