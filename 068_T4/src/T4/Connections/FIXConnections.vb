@@ -651,6 +651,7 @@ Namespace T4.Connections
                             Me.RaiseConnection(loConnection)
                         Else
                             Trace.WriteLine("FIXSSLConnectionSvr::Socket_Accept No Certificate is loaded", "Error")
+                            loSocket.Close()
                         End If
                     Else
                         Trace.WriteLine("FIXSSLConnectionSvr::Socket_Accept No Socket was obtained", "Error")
