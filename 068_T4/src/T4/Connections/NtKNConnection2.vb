@@ -206,8 +206,7 @@ Namespace T4.Connections
       ElseIf psData.StartsWith("""") Then 'String
         Dim lsField As String
         Dim lnEndQuote As Integer
-        ' The empty string is handled first because the scan below never accepts a closing quote
-        ' at position 0.
+        ' The empty string is handled first.
         If lsMsgData.StartsWith("""""") Then
           lsMsgData = TrimFirst(lsMsgData, """"c)
           lsMsgData = TrimFirst(lsMsgData, """"c)
@@ -216,16 +215,20 @@ Namespace T4.Connections
           lsMsgData = TrimFirst(lsMsgData, """"c)
           lnEndQuote = -1
           Do
-            ' A quote right after a backslash counts as escaped and the search moves past it.
-            ' Running out of quotes throws.
+            ' A quote after an odd number of backslashes counts as escaped and the search moves
+            ' past it. Running out of quotes throws.
             lnEndQuote = lsMsgData.IndexOf(""""c, lnEndQuote + 1)
             If lnEndQuote < 0 Then
               Throw New Exception("NTKNConnection2::ReadNextMsg Unexpected end of data while reading a string value")
             End If
-            If lnEndQuote >= 1 AndAlso lsMsgData.Substring(lnEndQuote - 1, 1) <> "\" Then
+            Dim lnSlashes As Integer = 0
+            While lnEndQuote - lnSlashes >= 1 AndAlso lsMsgData.Chars(lnEndQuote - lnSlashes - 1) = "\"c
+              lnSlashes += 1
+            End While
+            If lnSlashes Mod 2 = 0 Then
               Exit Do
             End If
-          Loop While lnEndQuote < 1 OrElse lsMsgData.Substring(lnEndQuote - 1, 1) = "\" OrElse (lnEndQuote < 2 OrElse lsMsgData.Substring(lnEndQuote - 2, 2) = "\\")
+          Loop
 
           ' Escapes are decoded only after the raw end of the string is found.
           lsField = NtKNFormat(lsMsgData.Substring(0, lnEndQuote))
@@ -297,6 +300,16 @@ Namespace T4.Connections
     End Function
 
     Private Shared Function NtKNFormat(ByVal psData As String) As String
+      ' Escaped backslash pairs are split out first, so the escapes in each part are decoded on
+      ' their own and the parts are joined with a single backslash.
+      Dim lsParts() As String = psData.Split(New String() {"\\"}, StringSplitOptions.None)
+      For lnPart As Integer = 0 To lsParts.Length - 1
+        lsParts(lnPart) = NtKNFormatPart(lsParts(lnPart))
+      Next
+      Return String.Join("\", lsParts)
+    End Function
+
+    Private Shared Function NtKNFormatPart(ByVal psData As String) As String
       'FOR ESCAPE SEQUENCES, SEE https://json.org
       Dim lsData As String = psData
 
