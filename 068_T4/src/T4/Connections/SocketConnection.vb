@@ -132,8 +132,8 @@ Namespace T4.Connections
 
         Return True
       Catch ex As Exception
-        ' Any exception, such as a negative data length from a corrupt header, is reported the
-        ' same as incomplete data.
+        ' Any exception, such as a negative data length from a corrupt header, drops the link.
+        Me.StandardDisconnectOnError("SocketConnection::ProcessBufferImp", "Error", ex)
         Return False
       End Try
     End Function
