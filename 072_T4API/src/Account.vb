@@ -393,7 +393,7 @@ Public Class Account
                 If Not loOrder.IsWorking Then
                     ' A zero trade date removes every non-working order for the market, whatever
                     ' its date.
-                    If poMessage.TradeDate.Ticks = 0 OrElse (loOrder.TradeDate < poMessage.TradeDate) Then
+                    If poMessage.TradeDate.Ticks = 0 OrElse (loOrder.TradeDate <= poMessage.TradeDate) Then
                         loOrders.Add(loOrder)
                     End If
                 End If
