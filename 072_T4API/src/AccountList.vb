@@ -409,12 +409,15 @@ Public Class AccountList
         ' An existing account is returned unchanged and the name arguments are ignored for it.
         ' Under contention the factory may run more than once, but only one instance is
         ' stored.
-        Return moDic.GetOrAdd(psAccountID, Function(key) New Account(Host, psAccountID, psAccount, psAccountName, psDisplayName))
+        Dim loAccount = moDic.GetOrAdd(psAccountID, Function(key) New Account(Host, psAccountID, psAccount, psAccountName, psDisplayName))
+        moSorted = Nothing
+        Return loAccount
     End Function
 
     Private Sub Add(ByVal poAccount As Account)
         ' Replaces any entry with the same AccountID.
         moDic.Item(poAccount.AccountID) = poAccount
+        moSorted = Nothing
     End Sub
 
     ' look up an account by its ID
