@@ -265,7 +265,7 @@ Public Class ActiveMarketRequest
 
                     'If all responses have been received, 
                     'mark it as complete.
-                    If moPendingChartDataRequests.Count = 0 Then
+                    If menStatus = ChartDataRequestStatus.Loading AndAlso moPendingChartDataRequests.Count = 0 Then
                         menStatus = ChartDataRequestStatus.Complete
                         Exit While
                     End If
