@@ -374,16 +374,14 @@ Public Class ActiveMarketRequest
                     If loMsg.EndDate >= moContract.Host.RemoteTime() Then
                         'Once for non-eod markets.
                         Dim loFilterGuid As Guid = Guid.NewGuid
-                        moContract.GetMarkets(0, 0, AddressOf MarketFilter_MarketListComplete, loFilterGuid)
-
                         moPendingMarketFilters.Add(loFilterGuid)
+                        moContract.GetMarkets(0, 0, AddressOf MarketFilter_MarketListComplete, loFilterGuid)
                     End If
 
                     'Once for EOD markets.
                     Dim loFilterGuidEOD As Guid = Guid.NewGuid
-                    moContract.GetMarkets(0, 0, True, AddressOf MarketFilter_MarketListComplete, loFilterGuidEOD)
-
                     moPendingMarketFilters.Add(loFilterGuidEOD)
+                    moContract.GetMarkets(0, 0, True, AddressOf MarketFilter_MarketListComplete, loFilterGuidEOD)
                 End If
             Next
         End SyncLock

@@ -332,6 +332,7 @@ Friend Class ChartDataBatchRequest
 
         Try
             Dim loCacheRanges As New List(Of DateRange)
+            Dim loAllCacheRanges As New List(Of DateRange)
 
             SyncLock Me.moQueueLock
                 ' ** Initiate server requests for contracts that are not in the local cache.
@@ -347,6 +348,7 @@ Friend Class ChartDataBatchRequest
                                                                                 Me.mdtSessionStartTime, _
                                                                                 Me.mdtSessionEndTime, _
                                                                                 Me.moRequestedDates)
+                        loAllCacheRanges.AddRange(loCacheRanges)
                     End If
                     Dim loRequest As List(Of DateRange) = ComputeServerRequestDateRange(loCacheRanges, loContract.ActiveDates, Me.moRequestedDates)
                     For Each loServerDateRange As DateRange In loRequest
@@ -397,7 +399,7 @@ Friend Class ChartDataBatchRequest
                     Next
                     ' Cached ranges, clipped to the requested dates, count as processed even if
                     ' they contain no bars.
-                    For Each loCache As DateRange In loCacheRanges
+                    For Each loCache As DateRange In loAllCacheRanges
                         Me.moProcessedDates = Me.moProcessedDates.Expanded(DateRange.Intersection(Me.moRequestedDates, loCache))
                     Next
                 End If
@@ -469,6 +471,7 @@ Friend Class ChartDataBatchRequest
         If poMsg.Status = ChartRequestStatus.Failed Then
             Tracing.ErrorTrace("ChartDataBatchRequest.ProcessMessage(), {0}, Chart data request {1} failed.", Me.msRequestID, poMsg.RequestID)
             Me.menStatus = ChartDataRequestStatus.Failed
+            Me.msFailMessage = "Chart data request failed."
             Exit Sub
         End If
         If poMsg.Status = ChartRequestStatus.NoPermission Then
@@ -622,12 +625,12 @@ Friend Class ChartDataBatchRequest
                         ' is issued for every added relation.
                         If poRelated.EndDate >= Me.moContract.Host.RemoteTime Then
                             Dim loCurrent As Guid = Guid.NewGuid
-                            Me.moContract.GetMarkets(0, StrategyType.Normal, AddressOf MarketFilter_MarketListComplete, loCurrent)
                             Me.moPendingMarketFilters.Add(loCurrent)
+                            Me.moContract.GetMarkets(0, StrategyType.Normal, AddressOf MarketFilter_MarketListComplete, loCurrent)
                         End If
                         Dim loDaily As Guid = Guid.NewGuid
-                        Me.moContract.GetMarkets(0, StrategyType.Normal, True, AddressOf MarketFilter_MarketListComplete, loDaily)
                         Me.moPendingMarketFilters.Add(loDaily)
+                        Me.moContract.GetMarkets(0, StrategyType.Normal, True, AddressOf MarketFilter_MarketListComplete, loDaily)
                     End If
                 End If
             Next
