@@ -299,7 +299,7 @@ Friend Class ChartDataCacheManager
                     loParam = loGenCmd.Parameters(1)
                     ' This format must match the ParseExact pattern in RetrieveMaxCacheGeneration.
                     ' There is one row per exchange, and it is replaced on every write.
-                    loParam.Value = pdtGeneration.ToString("MM/dd/yyyy HH:mm:ss")
+                    loParam.Value = pdtGeneration.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
 
                     loGenCmd.ExecuteNonQuery()
                 End Using
@@ -525,7 +525,7 @@ Friend Class ChartDataCacheManager
                 End Try
             Next
         Catch ex As Exception
-            Tracing.ErrorTrace("ChartDataCacheManager.RetrieveChartTradeDates() Query Failed. MarketID: [{0}], StartDate: {1:yyyy-MM-dd}, EndDate: {2:yyyy-MM-dd}, Error: {4}", psMarketID, pdtStartDate, pdtEndDate, ex.ToString)
+            Tracing.ErrorTrace("ChartDataCacheManager.RetrieveChartTradeDates() Query Failed. MarketID: [{0}], StartDate: {1:yyyy-MM-dd}, EndDate: {2:yyyy-MM-dd}, Error: {3}", psMarketID, pdtStartDate, pdtEndDate, ex.ToString)
         Finally
             CloseConnection(loConn)
         End Try
@@ -675,7 +675,8 @@ Friend Class ChartDataCacheManager
     ''' </summary>
     Public Shared Sub CheckCacheFile(psCacheFile As String)
         If Not File.Exists(psCacheFile) Then
-            CreateCacheFile(psCacheFile)
+            Dim loNewConn As SQLiteConnection = CreateCacheFile(psCacheFile)
+            If loNewConn IsNot Nothing Then loNewConn.Dispose()
         Else
             Dim loConn As New SQLiteConnection()
             loConn.ConnectionString = _
@@ -854,7 +855,7 @@ Friend Class ChartDataCacheManager
 
         Try
             ' For example, with piDays 90 the cutoff is the current time minus 90 days. Rows whose
-            ' trade_date or start_date text sorts before that day are deleted.
+            ' trade_date or end_date text sorts before that day are deleted.
             Dim ldtCutoff As DateTime = HighResolutionDateTime.Now.AddDays(-1 * piDays)
 
             Using loCmd As SQLiteCommand = poConn.CreateCommand()
@@ -870,17 +871,17 @@ Friend Class ChartDataCacheManager
                 loCmd.Transaction = loTran
 
                 loCmd.CommandText = _
-                    String.Format("DELETE FROM chart_batch_dates WHERE data_type = {0} AND start_date < '{1:yyyy-MM-dd}';", CInt(penDataType), ldtCutoff)
+                    String.Format("DELETE FROM chart_batch_dates WHERE data_type = {0} AND end_date < '{1:yyyy-MM-dd}';", CInt(penDataType), ldtCutoff)
 
                 Dim liRows As Integer = loCmd.ExecuteNonQuery()
             End Using
 
-            ' Okay, now update the end date spans, those that exceed our cutoff date
+            ' Okay, now update the start date of spans that cross our cutoff date
             Using loCmd As SQLiteCommand = poConn.CreateCommand()
                 loCmd.Transaction = loTran
 
                 loCmd.CommandText =
-                    String.Format("UPDATE chart_batch_dates SET end_date = '{1:yyyy-MM-dd}' WHERE data_type = {0} AND end_date < '{1:yyyy-MM-dd}';", CInt(penDataType), ldtCutoff)
+                    String.Format("UPDATE chart_batch_dates SET start_date = '{1:yyyy-MM-dd}' WHERE data_type = {0} AND start_date < '{1:yyyy-MM-dd}';", CInt(penDataType), ldtCutoff)
 
                 Dim liRows As Integer = loCmd.ExecuteNonQuery()
             End Using
@@ -960,7 +961,7 @@ Friend Class ChartDataCacheManager
                     loParam = loCmd.Parameters(0)
                     loParam.Value = loGen.ExchangeID
                     loParam = loCmd.Parameters(1)
-                    loParam.Value = loGen.Generation.ToString("MM/dd/yyyy HH:mm:ss")
+                    loParam.Value = loGen.Generation.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
 
                     loCmd.ExecuteNonQuery()
                 End Using
