@@ -258,7 +258,9 @@ Public Class ActiveMarketRequest
                         Dim loMsg As MsgChartContractData = CType(moResponseQueue.Dequeue, MsgChartContractData)
                         If Not ProcessMessage(loMsg) Then
                             menStatus = ChartDataRequestStatus.Failed
-                            msFailMessage = "Request failed at the server."
+                            If String.IsNullOrEmpty(msFailMessage) Then
+                                msFailMessage = "Request failed at the server."
+                            End If
                             Exit While
                         End If
                     End While

@@ -167,7 +167,9 @@ Public Class ChartDataMarketVolumeRequest
                         ' left unprocessed.
                         If ProcessMessage(oData) = False Then
                             menStatus = ChartDataRequestStatus.RequestFailed
-                            msFailMessage = "Request failed at the server."
+                            If String.IsNullOrEmpty(msFailMessage) = True Then
+                                msFailMessage = "Request failed at the server."
+                            End If
                             ' This leaves only the inner loop. The outer loop ends because the
                             ' status is no longer RequestInProcess.
                             Exit Do
