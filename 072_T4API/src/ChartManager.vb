@@ -172,7 +172,7 @@ Friend Class ChartManager
                     End Try
                     moConChart = Nothing
                 End If
-            Else
+            ElseIf moChartTimer Is Nothing = False Then
                 moChartTimer.Stop()
                 moChartTimer.Dispose()
                 moChartTimer = Nothing
