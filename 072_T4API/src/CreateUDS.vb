@@ -16,7 +16,7 @@ Public Class CreateUDS
 
         Public Sub New(poMarket As Market, penBuySell As BuySell, piVolume As Integer)
             If penBuySell = BuySell.Undefined Then Throw New Exception("BuySell cannot be Undefined")
-            If piVolume < 0 Then Throw New Exception("Volume must be positive")
+            If piVolume <= 0 Then Throw New Exception("Volume must be positive")
 
             Market = poMarket
             BuySell = penBuySell
