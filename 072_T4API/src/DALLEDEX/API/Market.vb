@@ -156,6 +156,7 @@ Public Class Market
     Private moUnderlying As Market = Nothing
     Private moLegs As LegList
     Private moHighLow As New MarketHighLow(New MsgMarketHighLowD())
+    Private moHighLowMessage As New MsgMarketHighLowD()
     Private moPriceLimits As New MarketPriceLimits(New MsgMarketPriceLimitsD())
 
     ' Public properties
@@ -964,11 +965,12 @@ Public Class Market
 
     Friend Sub ProcessHighLow(ByVal poMessage As MsgMarketHighLowD)
         If poMessage Is Nothing OrElse
-           poMessage.TradeDate > poMessage.TradeDate OrElse
-           (poMessage.TradeDate = poMessage.TradeDate AndAlso
+           poMessage.TradeDate > moHighLowMessage.TradeDate OrElse
+           (poMessage.TradeDate = moHighLowMessage.TradeDate AndAlso
             poMessage.HighPrice.Equals(poMessage.LowPrice) = False AndAlso
             poMessage.HighPrice.HasValue AndAlso poMessage.HighPrice.Value <> 0L) Then
             moHighLow = New MarketHighLow(poMessage)
+            If poMessage IsNot Nothing Then moHighLowMessage = poMessage
 
             RaiseMarketHighLow(moHighLow)
         End If
@@ -1025,6 +1027,7 @@ Public Class Market
         ' and only for contract types whose integer value is 1 to 3. The result is written back
         ' into moDetails, so StrikePrice returns it afterwards.
         If (moDetails.StrikePrice Is Nothing) AndAlso
+           (moContract IsNot Nothing) AndAlso
            (Underlying IsNot Nothing) Then
             Select Case CInt(moDetails.ContractType)
                 Case 1 To 3
