@@ -175,7 +175,7 @@ Friend Class frmChangePassword
         Try
             sCurrentPass = Trim(txtCurrentPass.Text)
             If sCurrentPass <> "" Then
-                If txtNewPass.Text <> Trim(txtNewPass2.Text) Then
+                If Trim(txtNewPass.Text) <> Trim(txtNewPass2.Text) Then
                     MsgBox(ResourceManager.GetResourceString(Me.GetType(), "Your new passwords don't match") & ".  " & ResourceManager.GetResourceString(Me.GetType(), "Try again."), MsgBoxStyle.Exclamation, ResourceManager.GetResourceString(Me.GetType(), "Password Change Failed"))
                     txtNewPass.Text = ""
                     txtNewPass2.Text = ""
