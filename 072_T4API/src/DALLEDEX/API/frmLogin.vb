@@ -874,7 +874,9 @@ Friend Class frmLogin
 
             End Select
 
-            Return CStr(loAPIKey.GetValue("LastUser", ""))
+            Dim lsValue As String = CStr(loAPIKey.GetValue("LastUser", ""))
+            loAPIKey.Close()
+            Return lsValue
 
         Catch
             Return ""
@@ -928,6 +930,7 @@ Friend Class frmLogin
             End If
 
             loAPIKey.SetValue("LastUser", psUsername)
+            loAPIKey.Close()
 
         Catch
         End Try
@@ -957,7 +960,9 @@ Friend Class frmLogin
 
             End Select
 
-            Return Trim(CStr(loAPIKey.GetValue("LastCultureName", "")))
+            Dim lsValue As String = Trim(CStr(loAPIKey.GetValue("LastCultureName", "")))
+            loAPIKey.Close()
+            Return lsValue
 
         Catch
             Return ""
@@ -1009,6 +1014,7 @@ Friend Class frmLogin
             End If
 
             loAPIKey.SetValue("LastCultureName", psLanguage)
+            loAPIKey.Close()
 
         Catch
         End Try
@@ -1029,6 +1035,7 @@ Friend Class frmLogin
             If System.Enum.TryParse(CStr(loAPIKey.GetValue("LastServerType", "")), loServerType) = False Then
                 loServerType = APIServerType.None
             End If
+            loAPIKey.Close()
 
             Return loServerType
 
@@ -1059,6 +1066,7 @@ Friend Class frmLogin
             ' The server type is kept under the common key, while user, firm and culture are kept
             ' per server.
             loAPIKey.SetValue("LastServerType", peServerType.ToString)
+            loAPIKey.Close()
 
         Catch
         End Try
@@ -1088,7 +1096,9 @@ Friend Class frmLogin
 
             End Select
 
-            Return CStr(loAPIKey.GetValue("LastFirm", ""))
+            Dim lsValue As String = CStr(loAPIKey.GetValue("LastFirm", ""))
+            loAPIKey.Close()
+            Return lsValue
 
         Catch
             Return ""
@@ -1140,6 +1150,7 @@ Friend Class frmLogin
             End If
 
             loAPIKey.SetValue("LastFirm", psFirm)
+            loAPIKey.Close()
 
         Catch
         End Try
@@ -1261,7 +1272,7 @@ Friend Class frmLogin
                     If lsPassword <> "" Then
                         ' A mismatch or reused password clears both new fields, so the user
                         ' retypes them together.
-                        If txtNewPass.Text <> Trim(txtNewPass2.Text) Then
+                        If Trim(txtNewPass.Text) <> Trim(txtNewPass2.Text) Then
                             MsgBox(ResourceManager.GetResourceString(Me.GetType(), "Your new passwords don't match") & ". " & " " & ResourceManager.GetResourceString(Me.GetType(), "Try again."), MsgBoxStyle.Exclamation, ResourceManager.GetResourceString(Me.GetType(), "Password Change Failed"))
                             txtNewPass.Text = ""
                             txtNewPass2.Text = ""
