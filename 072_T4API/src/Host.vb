@@ -278,23 +278,29 @@ Public Class Host
         poMessage.MACAddress = ""
         poMessage.ClientIP = ""
         Try
-            Dim oConfigClass As New ManagementClass("Win32_NetworkAdapterConfiguration")
-            Dim oConfigInstances As ManagementObjectCollection = oConfigClass.GetInstances()
+            Using oConfigClass As New ManagementClass("Win32_NetworkAdapterConfiguration")
+                Using oConfigInstances As ManagementObjectCollection = oConfigClass.GetInstances()
 
-            ' Only the first IP-enabled adapter that has a default gateway is used. ClientIP takes
-            ' its first address. The loop stops at that adapter even if it has no address.
-            For Each oConfig As ManagementObject In oConfigInstances
-                If CType(oConfig.Item("ipEnabled"), Boolean) = True Then
-                    Dim vGateWays As String() = CType(oConfig.Item("DefaultIPGateway"), String())
-                    If vGateWays IsNot Nothing AndAlso vGateWays.Length > 0 Then
-                        Dim vAddresses As String() = CType(oConfig.Item("IPAddress"), String())
-                        If vAddresses.Length > 0 Then
-                            poMessage.ClientIP = vAddresses(0)
-                        End If
-                        Exit For
-                    End If
-                End If
-            Next
+                    ' Only the first IP-enabled adapter that has a default gateway is used. ClientIP takes
+                    ' its first address. The loop stops at that adapter even if it has no address.
+                    For Each oConfig As ManagementObject In oConfigInstances
+                        Try
+                            If CType(oConfig.Item("ipEnabled"), Boolean) = True Then
+                                Dim vGateWays As String() = CType(oConfig.Item("DefaultIPGateway"), String())
+                                If vGateWays IsNot Nothing AndAlso vGateWays.Length > 0 Then
+                                    Dim vAddresses As String() = CType(oConfig.Item("IPAddress"), String())
+                                    If vAddresses.Length > 0 Then
+                                        poMessage.ClientIP = vAddresses(0)
+                                    End If
+                                    Exit For
+                                End If
+                            End If
+                        Finally
+                            oConfig.Dispose()
+                        End Try
+                    Next
+                End Using
+            End Using
         Catch ex As Exception
             Trace.WriteLine("Host::GetClientIPAndMacAddress ManagementClass Error: " & ex.ToString, "T4API")
         End Try
