@@ -572,6 +572,9 @@ Public Class Contract
         If moMarkets IsNot Nothing Then
             moMarkets.DeInitialiseConnectionData()
         End If
+        If moExpiredMarkets IsNot Nothing Then
+            moExpiredMarkets.DeInitialiseConnectionData()
+        End If
     End Sub
 
 End Class

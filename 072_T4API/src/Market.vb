@@ -394,6 +394,7 @@ Public Class MarketList
     ''' </summary>
     Friend Sub DeInitialiseConnectionData()
         mbComplete = False
+        mbPending = False
     End Sub
 
     Private Class Callback
@@ -674,7 +675,7 @@ Public Class MarketTradeHistory
     End Sub
 
     Friend Sub ProcessDepthTrade(ByVal poTrade As MarketTrade)
-        If poTrade.TotalTradedVolume AndAlso poTrade.Volume > 0 Then
+        If poTrade.Price.HasValue AndAlso poTrade.Volume > 0 Then
             moMsg.QueueUpdateTrade(New Price(poTrade.Price.GetValueOrDefault), poTrade.Volume, poTrade.Time)
             ' Queued changes take effect only after FlushQueue, so both calls are needed.
             moMsg.FlushQueue()
