@@ -430,7 +430,7 @@ Public Class MarketData
     Public Function ContractPicker(ByRef poDefault As Contract, poContractTypes As List(Of ContractType), poStrategyTypes As List(Of StrategyType), psSearch As String) As Contract
         Try
             Dim frm As New frmContractPicker
-            Return frm.DisplayContract(moHost, poDefault, Nothing, Nothing, "")
+            Return frm.DisplayContract(moHost, poDefault, poContractTypes, poStrategyTypes, psSearch)
         Catch ex As Exception
             Return poDefault
         End Try
