@@ -677,7 +677,7 @@ Public Class Order
             loOrder.RevisionType = loOrder.RevisionType Or 2
         End If
         If Not moUpdateMessage.NewStopPrice.Equals(moUpdateMessage.CurrentStopPrice) Then
-            loOrder.RevisionType = loOrder.RevisionType Or 3
+            loOrder.RevisionType = loOrder.RevisionType Or 4
         End If
 
         loOrder.ActivationDetails = moUpdateMessage.ActivationDetails
