@@ -410,14 +410,18 @@ Public Class AccountList
         ' Under contention the factory may run more than once, but only one instance is
         ' stored.
         Dim loAccount = moDic.GetOrAdd(psAccountID, Function(key) New Account(Host, psAccountID, psAccount, psAccountName, psDisplayName))
-        moSorted = Nothing
+        SyncLock moDic
+            moSorted = Nothing
+        End SyncLock
         Return loAccount
     End Function
 
     Private Sub Add(ByVal poAccount As Account)
         ' Replaces any entry with the same AccountID.
-        moDic.Item(poAccount.AccountID) = poAccount
-        moSorted = Nothing
+        SyncLock moDic
+            moDic.Item(poAccount.AccountID) = poAccount
+            moSorted = Nothing
+        End SyncLock
     End Sub
 
     ' look up an account by its ID
@@ -453,8 +457,9 @@ Public Class AccountList
     ' get list of accounts sorted by number
     Public Function GetSortedList() As List(Of Account)
 
-        ' Read once into a local so a concurrent reset of moSorted to Nothing cannot make this
-        ' return Nothing.
+        ' Read and rebuild the cache under the same lock as Add, so a list built here is never
+        ' stored after Add has cleared it.
+        SyncLock moDic
         Dim loList = moSorted
 
         If (loList Is Nothing) Then
@@ -468,6 +473,7 @@ Public Class AccountList
         End If
 
         Return loList
+        End SyncLock
 
     End Function
 

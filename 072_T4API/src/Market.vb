@@ -154,15 +154,17 @@ Public Class MarketList
     End Function
 
     Public Function GetSortedList() As List(Of Market)
-        ' Read the cache once into a local, because Add can reset moSorted to Nothing from another
-        ' thread.
-        Dim loList As List(Of Market) = moSorted
-        If loList Is Nothing Then
-            loList = New List(Of Market)(moDic.Values)
-            loList.Sort(New MarketComparer)
-            moSorted = loList
-        End If
-        Return loList
+        ' Read and rebuild the cache under the same lock as Add, so a list built here is never
+        ' stored after Add has cleared it.
+        SyncLock moDic
+            Dim loList As List(Of Market) = moSorted
+            If loList Is Nothing Then
+                loList = New List(Of Market)(moDic.Values)
+                loList.Sort(New MarketComparer)
+                moSorted = loList
+            End If
+            Return loList
+        End SyncLock
     End Function
 
     Friend Function GetFirstMarket(ByVal penStrategyType As StrategyType, ByVal psMarketDetails As String, ByVal pbReturnSomething As Boolean) As Market
@@ -253,9 +255,11 @@ Public Class MarketList
         (poMarket.StrategyType = StrategyType OrElse StrategyType = -1) Then
             ' TryAdd ignores duplicate IDs, so repeated adds are harmless. The sorted cache is
             ' dropped only when something is new.
-            If moDic.TryAdd(poMarket.MarketID, poMarket) Then
-                moSorted = Nothing
-            End If
+            SyncLock moDic
+                If moDic.TryAdd(poMarket.MarketID, poMarket) Then
+                    moSorted = Nothing
+                End If
+            End SyncLock
         End If
     End Sub
 

@@ -374,8 +374,10 @@ Public Class OrderList
     Friend Sub Add(ByVal poOrder As Order)
         ' TryAdd leaves an existing entry in place, so a second order with the same UniqueID is
         ' ignored. The sorted cache is cleared either way.
-        moDic.TryAdd(poOrder.UniqueID, poOrder)
-        moSorted = Nothing
+        SyncLock moDic
+            moDic.TryAdd(poOrder.UniqueID, poOrder)
+            moSorted = Nothing
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Removes the given order from the dictionary and the reverse lookup cache
@@ -383,8 +385,10 @@ Public Class OrderList
     Friend Sub Remove(ByVal poOrder As Order)
         Dim loOrder As Order = Nothing
         ' Removing a UniqueID that isn't present does nothing. The removed order is discarded.
-        moDic.TryRemove(poOrder.UniqueID, loOrder)
-        moSorted = Nothing
+        SyncLock moDic
+            moDic.TryRemove(poOrder.UniqueID, loOrder)
+            moSorted = Nothing
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Returns Nothing for an unknown UniqueID rather than throwing.
@@ -431,17 +435,19 @@ Public Class OrderList
     ''' Gets a List(Of Order) sorted by Order Age
     ''' </summary>
     Public Function GetSortedList() As List(Of Order)
-        ' Read the cache once into a local. Add or Remove on another thread may set moSorted to
-        ' Nothing at any moment, and the local keeps this call from returning Nothing. The same
+        ' Read and rebuild the cache under the same lock as Add and Remove, so a list built here
+        ' is never stored after they have cleared it. The same
         ' list instance is handed to every caller until the next Add or Remove, so callers must
         ' not change it.
-        Dim loSorted As List(Of Order) = moSorted
-        If loSorted Is Nothing Then
-            loSorted = New List(Of Order)(moDic.Values)
-            loSorted.Sort(New OrderComparer)
-            moSorted = loSorted
-        End If
-        Return loSorted
+        SyncLock moDic
+            Dim loSorted As List(Of Order) = moSorted
+            If loSorted Is Nothing Then
+                loSorted = New List(Of Order)(moDic.Values)
+                loSorted.Sort(New OrderComparer)
+                moSorted = loSorted
+            End If
+            Return loSorted
+        End SyncLock
     End Function
 
 End Class
@@ -462,11 +468,11 @@ Public Class OrderPullBatch
         ''' Returns a unique string used as a dictionary key for grouping orders
         ''' </summary>
         Public Function GroupKey() As String
-            ' Example: user "u1", manual, account "A1", market "M1", login "L1" gives
-            ' "u1_True_A1_M1_L1". Orders differing in any of the five parts go in separate
+            ' Example: user "u1", manual, account "A1", market "M1", login "L1", primary gives
+            ' "u1_True_A1_M1_L1_Primary". Orders differing in any of the six parts go in separate
             ' messages.
-            Return String.Format("{0}_{1}_{2}_{3}_{4}", Me.User.UserID, ManualOrderIndicator, _
-                                 Order.Account.AccountID, Order.Market.MarketID, Order.ExecutingLoginID)
+            Return String.Format("{0}_{1}_{2}_{3}_{4}_{5}", Me.User.UserID, ManualOrderIndicator, _
+                                 Order.Account.AccountID, Order.Market.MarketID, Order.ExecutingLoginID, Order.PrimaryUser)
         End Function
     End Class
 
@@ -630,8 +636,8 @@ Public Class OrderRevisionBatch
         ''' Returns a unique string used as a dictionary key for grouping orders
         ''' </summary>
         Public Function GroupKey() As String
-            Return String.Format("{0}_{1}_{2}_{3}_{4}", Me.User.UserID, ManualOrderIndicator, _
-                                 Order.Account.AccountID, Order.Market.MarketID, Order.ExecutingLoginID)
+            Return String.Format("{0}_{1}_{2}_{3}_{4}_{5}", Me.User.UserID, ManualOrderIndicator, _
+                                 Order.Account.AccountID, Order.Market.MarketID, Order.ExecutingLoginID, Order.PrimaryUser)
         End Function
     End Class
 
@@ -973,9 +979,13 @@ Public Class OrderSubmissionBatch
             ' in the same message
             Dim loGroups As New Dictionary(Of String, MsgOrderSubmission2)
             For Each loItem As OrderSubmissionItem In moList
+                ' A message carries one primary-user flag, so unlinked orders are grouped by it
+                ' too; a linked batch stays in one message.
+                Dim lsKey As String = loItem.GroupKey
+                If OrderLink = OrderLink.None Then lsKey &= "_" & loItem.PrimaryUser
                 ' Check to see if we have a message group assigned for this item
                 Dim loMsg As MsgOrderSubmission2 = Nothing
-                loGroups.TryGetValue(loItem.GroupKey, loMsg)
+                loGroups.TryGetValue(lsKey, loMsg)
                 If loMsg Is Nothing Then
                     ' We don't have a group yet, so create one 
                     ' using the current item's data
@@ -995,8 +1005,8 @@ Public Class OrderSubmissionBatch
                     ' messages (16 and 4) with different OrdersLinked values.
                     loMsg.OrdersLinked = Guid.NewGuid.ToString
                     loMsg.HasDecimalPrices = True
-                    ' PrimaryUser is not part of GroupKey, so every order in this message carries
-                    ' the first item's PrimaryUser setting.
+                    ' Every order of an unlinked message has this item's PrimaryUser
+                    ' setting.
                     If loItem.PrimaryUser = True Then
                         loMsg.PrimaryUser = PrimaryUserType.Primary
                     Else
@@ -1004,7 +1014,7 @@ Public Class OrderSubmissionBatch
                     End If
                     ' Add the new submission message to the lookup 
                     ' so that others in this batch can use it
-                    loGroups(loItem.GroupKey) = loMsg
+                    loGroups(lsKey) = loMsg
                 End If
 
                 ' create a wrapper object for holding all the properties of this Order. 
@@ -1061,7 +1071,7 @@ Public Class OrderSubmissionBatch
                 ' message and remove from the Messages pending send list
                 If loMsg.Count >= 16 Then
                     Host.SendMessage(loMsg, False)
-                    loGroups.Remove(loItem.GroupKey)
+                    loGroups.Remove(lsKey)
                 End If
                 liCount += 1
             Next
