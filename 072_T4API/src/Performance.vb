@@ -212,13 +212,14 @@ Friend Class Performance
             If mtLastCPUTicks.Ticks = 0 Then
               ' First time, then don't do anything!
               mtLastCPUTicks = tNow
+              mdLastTimer = HighResolutionDateTime.Now
             Else
               ' Percentage of one CPU over the elapsed wall time, then split across processors.
               ' For example, 400 ms of CPU time over 1000 ms elapsed on 4 processors gives 40,
               ' then 10%. Elapsed time is floored at 1 ms so the division cannot be by zero.
               Dim iCPU As Integer = Convert.ToInt32(Convert.ToInt32(tNow.Subtract(mtLastCPUTicks).TotalMilliseconds * 100.0 / Math.Max(1.0, HighResolutionDateTime.Now.Subtract(mdLastTimer).TotalMilliseconds) + 0.5) / miNumberOfProcessors)
-              ' The timer only advances once a CPU figure has been computed. After the first pass
-              ' the timed block therefore runs again on the next 100 ms poll.
+              ' The timer advances on every timed pass, including the first, so each CPU figure
+              ' covers the time since the previous CPU reading.
               mdLastTimer = HighResolutionDateTime.Now
 
               ' Rounding and timing jitter can push the figure past 100, so it is capped.
