@@ -78,7 +78,7 @@ Public Class TradingSchedule
             XMLUtil.SaveAttribute(loNode, "TradeDate", loDay.TradeDate)
             For Each loEvent As SessionEvent In loDay.SessionEvents
                 Dim loEventNode As Xml.XmlNode = loDoc.CreateNode(Xml.XmlNodeType.Element, "SessionEvent", "")
-                loRoot.AppendChild(loEventNode)
+                loNode.AppendChild(loEventNode)
                 XMLUtil.SaveAttribute(loEventNode, "Mode", loEvent.Mode.ToString)
                 XMLUtil.SaveAttribute(loEventNode, "Time", loEvent.Time)
             Next
@@ -268,6 +268,7 @@ Public Class TradingSchedule
                     lsPackedDay = String.Format("{0}(", lnRelative)
                 End If
             End If
+            msPackedEvents = ""
             For Each loEvent As SessionEvent In SessionEvents
                 msPackedEvents &= loEvent.ToPackedString(TradeDate)
             Next
