@@ -55,8 +55,8 @@ Public Class UserList
 
         ' Truncated before lookup and storage, so the dictionary key and the stored name agree.
         Dim lsUsername = Left(psUsername, 20)
-        Dim lsPassword = Left(psPassword, 20)
-        Dim lsNewPassword = Left(psPassword, 20)
+        Dim lsPassword = Left(psPassword, 500)
+        Dim lsNewPassword = Left(psNewPassword, 500)
 
         Dim loUser As User = Me.Item(lsUsername)
         If loUser Is Nothing Then
