@@ -315,7 +315,7 @@ Partial Friend Class frmContractPicker
 
         End If
 
-        If Not moStrategyTypes Is Nothing Then
+        If Not poStrategyTypes Is Nothing Then
 
             moStrategyTypes = poStrategyTypes
 
@@ -396,6 +396,7 @@ Partial Friend Class frmContractPicker
     Private Sub InitExchanges()
 
         tvwContracts.Nodes.Clear()
+        moExchangeContractHistoricalStrategyRequested.Clear()
 
         Me.Cursor = Cursors.AppStarting
         Me.Cursor = Cursors.Default
@@ -989,8 +990,8 @@ Partial Friend Class frmContractPicker
 
     Private Sub tvwContracts_BeforeExpand(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvwContracts.BeforeExpand
 
-        mblnExpandingIsContractNode = False
-        mblnExpandingIsExpiryNode = False
+        Dim blnIsContractNode As Boolean = False
+        Dim blnIsExpiryNode As Boolean = False
 
         Dim blnRequestDetail As Boolean = False
 
@@ -1012,19 +1013,18 @@ Partial Friend Class frmContractPicker
                 ' is the only thing that marks the node being expanded as an expiry node, and the
                 ' same value is then passed to GetMarkets as its first argument.
                 If year > 19000000 Then
-                    mblnExpandingIsExpiryNode = True
+                    blnIsExpiryNode = True
                 End If
             End If
 
-            If mblnExpandingIsExpiryNode AndAlso e.Node.Parent IsNot Nothing AndAlso e.Node.Parent.Parent IsNot Nothing Then
+            If blnIsExpiryNode AndAlso e.Node.Parent IsNot Nothing AndAlso e.Node.Parent.Parent IsNot Nothing Then
                 Dim exchange As String = e.Node.Parent.Parent.Text
                 Dim ctrct As String = e.Node.Parent.Text
                 Dim expiry As String = e.Node.Text
                 ' The key joins the exchange text, contract text and expiry text with no
-                ' separator. The set is never cleared here, so each expiry's detail is requested
-                ' at most once for the life of this form, even after the tree is rebuilt.
+                ' separator. The set is cleared when the tree is rebuilt, so each expiry's detail
+                ' is requested at most once per built tree.
                 If Not moExchangeContractHistoricalStrategyRequested.Contains(exchange & ctrct & expiry) Then
-                    moExchangeContractHistoricalStrategyRequested.Add(exchange & ctrct & expiry)
                     blnRequestDetail = True
                 End If
             End If
@@ -1033,8 +1033,8 @@ Partial Friend Class frmContractPicker
         ' Exchange roots have no parent, so expanding one never triggers a request.
         If blnRequestDetail AndAlso e.Node.Parent IsNot Nothing Then
 
-            If Not mblnExpandingIsExpiryNode Then
-                mblnExpandingIsContractNode = True
+            If Not blnIsExpiryNode Then
+                blnIsContractNode = True
             End If
 
             ' Only one market request may be outstanding, because moExpandingNode and the two
@@ -1043,15 +1043,18 @@ Partial Friend Class frmContractPicker
             ' instead.
             If Not mblnMarketListRequestPending Then
                 moExpandingNode = e.Node
+                mblnExpandingIsContractNode = blnIsContractNode
+                mblnExpandingIsExpiryNode = blnIsExpiryNode
                 Me.Cursor = Cursors.AppStarting
 
 
                 If meDisplayMode = DisplayModeType.MarketHistorical Then
 
-                    If mblnExpandingIsExpiryNode Then
+                    If blnIsExpiryNode Then
                         Dim ctrct As Contract = TryCast(e.Node.Parent.Tag, Contract)
                         If ctrct IsNot Nothing Then
                             mblnMarketListRequestPending = True
+                            moExchangeContractHistoricalStrategyRequested.Add(e.Node.Parent.Parent.Text & e.Node.Parent.Text & e.Node.Text)
                             ctrct.GetMarkets(year, StrategyType.All, True, AddressOf OnMarketListCompleteHistorical, Nothing)
                         End If
                     Else
@@ -1070,6 +1073,7 @@ Partial Friend Class frmContractPicker
                 End If
             Else
                 e.Cancel = True
+                If blnIsContractNode Then e.Node.Nodes.Add("dummy")
             End If
 
         End If
@@ -1129,6 +1133,11 @@ Partial Friend Class frmContractPicker
     End Sub
 
     Private Sub SelectItem(ByVal poMarket As Market)
+
+        If lstSelected.InvokeRequired Then
+            lstSelected.BeginInvoke(New Action(Of Market)(AddressOf SelectItem), poMarket)
+            Return
+        End If
 
         ' Contains compares with Equals, so the same market is not listed twice when several
         ' requests return it.
