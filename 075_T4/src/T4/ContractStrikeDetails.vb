@@ -371,9 +371,11 @@ Namespace T4
                                         End If
                                         mdecReferenceRatio = 1
                                         If lsVals.Length > 2 Then
-                                            ' Decimal.TryParse writes 0 on failure, so an
-                                            ' unparseable ratio leaves 0 rather than 1.
-                                            Decimal.TryParse(lsVals(2), Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo, mdecReferenceRatio)
+                                            ' An unparseable ratio leaves the ratio at 1.
+                                            Dim ldecRatio As Decimal
+                                            If Decimal.TryParse(lsVals(2), Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo, ldecRatio) Then
+                                                mdecReferenceRatio = ldecRatio
+                                            End If
                                         End If
 
 
@@ -431,10 +433,10 @@ Namespace T4
 
                                     Case "BC"
                                         Dim ldblVal As Double = 0
-                                        ' Unlike the other doubles, this is parsed with the
-                                        ' current culture and default styles, so the decimal
-                                        ' separator follows the machine's culture.
-                                        If Double.TryParse(larParams(1), ldblVal) Then
+                                        ' Like the other doubles, this is parsed with the
+                                        ' invariant culture, so "." is the decimal point on
+                                        ' every machine.
+                                        If Double.TryParse(larParams(1), Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo, ldblVal) Then
                                             mdblBasisCash = ldblVal
                                         End If
 
