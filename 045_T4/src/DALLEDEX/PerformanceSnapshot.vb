@@ -6,6 +6,7 @@ Namespace T4
 ''' thread's previous times so later calls can report the change since the last call.
 ''' </summary>
 Public Class PerformanceSnapshot
+  Implements IDisposable
 
   Private msObjectID As String
   Private msIdentifier As String
@@ -53,6 +54,11 @@ Public Class PerformanceSnapshot
     ' scales it to 0-100 like the total, so 200 on 4 cores gives 50.
     Return moProcessCPUPerformanceCounter.NextValue() / Environment.ProcessorCount
   End Function
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    moTotCPUPerformanceCounter.Dispose()
+    moProcessCPUPerformanceCounter.Dispose()
+  End Sub
 
   ''' <summary>
   ''' ProcessThread.Id is an operating-system thread id, so it is compared with the Win32 id rather

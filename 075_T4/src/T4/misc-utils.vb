@@ -142,6 +142,7 @@ Namespace T4
 
     '********************************************************************************
     Public Class PerformanceSnapshot
+        Implements IDisposable
 
         ''' <summary>
         ''' A fresh GUID per instance, exposed through ObjectID.
@@ -198,6 +199,11 @@ Namespace T4
             ' Dividing scales it to the whole machine; 200 on 8 cores becomes 25.
             Return ((moProcessCPUPerformanceCounter.NextValue) / Environment.ProcessorCount)
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            moTotCPUPerformanceCounter.Dispose()
+            moProcessCPUPerformanceCounter.Dispose()
+        End Sub
 
         ''' <summary>
         ''' Builds one status line, or returns Nothing if any step throws. The thread section
