@@ -40,7 +40,7 @@ Public Class FileUtil
         If sc.TryEnterLock(lockKey) Then
             Try
                 ' Passes run from the oldest cutoff to the newest. For example, with Max 7 and Min
-                ' 2 and enough space, passes run at 8, 7 and 6 days and then exit. With too little
+                ' 2 and enough space, passes run at 8 and 7 days and then exit. With too little
                 ' space they continue down to 2. If Min is greater than Max + 1, no pass runs.
                 For iDay As Int32 = di.KeepOldFilesMaxDays + 1 To di.KeepOldFilesMinDays Step -1
                     Dim dt As DateTime = HighResolutionDateTime.Now.AddDays(-iDay)
@@ -68,7 +68,7 @@ Public Class FileUtil
                         If decFreeSpace > di.MinFreeDiskSpace Then
                             'We have enough space, so we only delete down to
                             '  KeepOldFilesMax to keep as much info as long as possible
-                            If iDay >= di.KeepOldFilesMaxDays Then Continue For
+                            If iDay > di.KeepOldFilesMaxDays Then Continue For
                             Exit For
                         Else
                             'If the free space is < pdecMin, then the loop continues here, ignoring the KeepOldFilesMax

@@ -52,7 +52,7 @@ Namespace T4
                     'Always delete files older than KeepOldFilesMaxDays,
                     '   but if free disk space is low, keep deleting
                     '   newer files down to KeepOldFilesMinDays
-                    For iRun As Int32 = 8 To oDeleteItem.KeepOldFilesMinDays Step -1
+                    For iRun As Int32 = oDeleteItem.KeepOldFilesMaxDays To oDeleteItem.KeepOldFilesMinDays Step -1
                         Dim dtCutOff As DateTime = HighResolutionDateTime.Now.AddDays(-iRun)
                         For Each sFile As String In IO.Directory.GetFiles(oDeleteItem.Path, oDeleteItem.Filter)
                             Dim dtFileDate As DateTime = IO.File.GetLastWriteTime(sFile)
@@ -82,7 +82,7 @@ Namespace T4
                                 'Disk is too full, delete additional old files
                                 Trace.WriteLine(String.Format("FileUtil::DeleteOldFiles Current Free Disk Space: {0:#,###,##0}mb",
                                                 (decFreeDiskSpace / (1000 * 1000))), "Error")
-                            ElseIf iRun < oDeleteItem.KeepOldFilesMaxDays Then
+                            ElseIf iRun <= oDeleteItem.KeepOldFilesMaxDays Then
                                 Exit For 'Exit if no free disk space issue
                             End If
                         Else
