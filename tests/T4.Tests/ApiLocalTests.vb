@@ -2,7 +2,7 @@ Imports T4
 Imports T4.API
 Imports T4.Messages
 
-''' <summary>072's local jobs, with no server: order and position collections, the chart-data cache on disk.</summary>
+''' <summary>072's local jobs, with no server: order and position collections, trade history, high/low, trading schedule, the chart-data cache on disk.</summary>
 Public Class ApiLocalTests
 
     Private Shared Function NewOrder(psID As String, pdtSubmit As Date) As Order
@@ -38,6 +38,59 @@ Public Class ApiLocalTests
     End Sub
 
     <Fact>
+    Public Sub DayChange_RemovesNonWorkingOrdersOfItsTradeDate()
+        Dim tradeDate As New Date(2026, 6, 1)
+        Dim loAccount As New Account(Nothing, "ACC1", "Account 1")
+        Dim loMarket As New Market(Nothing, "M1")
+        For Each lsID In {"DONE", "WORKING"}
+            Dim loMsg As New MsgOrderUpdateD() With {.UniqueID = lsID, .MarketID = "M1", .TradeDate = tradeDate,
+                .Status = If(lsID = "DONE", OrderStatus.Finished, OrderStatus.Working)}
+            loAccount.Orders.Add(New Order(loAccount, loMarket, loMsg))
+        Next
+        loAccount.ProcessAccountDayChange(New MsgAccountDayChange() With {.MarketID = "M1", .TradeDate = tradeDate})
+        Assert.Equal({"WORKING"}, loAccount.Orders.Select(Function(o) o.UniqueID).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Revision_OfTheStopPriceOnly_IsTypedAsAStopChange()
+        Dim loMsg As New MsgOrderUpdateD() With {.UniqueID = "A", .MarketID = "M1", .Status = OrderStatus.Working,
+            .CurrentVolume = 1, .NewVolume = 1, .CurrentLimitPrice = New Price(4500D), .NewLimitPrice = New Price(4500D),
+            .CurrentStopPrice = New Price(4499D), .NewStopPrice = New Price(4499D)}
+        Dim loOrder As New Order(Nothing, Nothing, loMsg)
+        Assert.True(loOrder.CreateRevise(1, 4500D, 4498D, Nothing, Nothing, 0, Nothing))
+        ' Bits: 1 volume, 2 limit price, 4 stop price.
+        Assert.Equal(4, loOrder.AddRevisionOrder(New MsgOrderRevision2()).RevisionType)
+    End Sub
+
+    <Fact>
+    Public Sub TradeHistory_KeepsTradeWhoseMessageHasNoTotalVolume()
+        ' A depth trade sent without the day's total (-1) still goes into the trade history.
+        Dim loTrade = New MarketTrade().ProcessDepthTrade(New MsgMarketDepthTradeD() With {
+            .LastTradePrice = New Price(4500.25D), .LastTradeVolume = 2, .TotalTradedVolume = -1, .Time = New Date(2026, 6, 1, 9, 30, 0)})
+        Dim loHistory As New MarketTradeHistory()
+        loHistory.ProcessDepthTrade(loTrade)
+        Assert.Equal(1, loHistory.Count)
+        Assert.Equal(4500.25D, loHistory(0).Price)
+        Assert.Equal(2, loHistory(0).Volume)
+    End Sub
+
+    <Fact>
+    Public Sub HighLow_NewTradeDateReplacesPreviousDay()
+        Dim loMarket As New Market(Nothing, "M1")
+        loMarket.ProcessHighLow(New MsgMarketHighLowD() With {.TradeDate = New Date(2026, 6, 1), .HighPrice = New Price(4510D), .LowPrice = New Price(4490D)})
+        ' The next day's first high/low: one trade so far, so high and low are equal.
+        loMarket.ProcessHighLow(New MsgMarketHighLowD() With {.TradeDate = New Date(2026, 6, 2), .HighPrice = New Price(4500D), .LowPrice = New Price(4500D)})
+        Assert.Equal(4500D, loMarket.GetHighLow().HighPrice.Value)
+        Assert.Equal(4500D, loMarket.GetHighLow().LowPrice.Value)
+    End Sub
+
+    <Fact>
+    Public Sub TradingSchedule_ParsedScheduleRepacksUnchanged()
+        Const lsSchedule As String = "20260601(2=3.6,3=4.5)(2=3.6)(p)3(f)"
+        Assert.Equal(lsSchedule, New API.TradingSchedule(lsSchedule).ToPackedString())
+    End Sub
+
+    <Fact>
     Public Sub ChartDataCache_StoresAndReturnsBatchData()
         Dim lsDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "t4cache-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(lsDir)
@@ -67,6 +120,46 @@ Public Class ApiLocalTests
             Assert.Equal(300, loData.TTV)
             Assert.Equal(lbBin, loData.BinData)
             Assert.Empty(loCache.RetrieveBatchData("EX", "CT", "M2", ChartDataType.Tick, Date.MinValue, Date.MinValue, New DateRange(tradeDate, tradeDate)))
+        Finally
+            Data.SQLite.SQLiteConnection.ClearAllPools()
+            Try : IO.Directory.Delete(lsDir, True) : Catch : End Try
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChartDataCache_ReadsGenerationBackUnderCultureWithDotDateSeparator()
+        Dim lsDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "t4cache-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(lsDir)
+        Dim loCulture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Dim lsFile As String = IO.Path.Combine(lsDir, "chart_data.api.dat")
+            ChartDataCacheManager.CheckCacheFile(lsFile)
+            Dim loCache As New ChartDataCacheManager(lsFile)
+            Dim ldtGeneration As New Date(2026, 6, 1, 17, 30, 5)
+            loCache.CacheChartBatchData("EX", "CT", "M1", ChartDataType.Tick, Date.MinValue, Date.MinValue, New DateRange(ldtGeneration.Date, ldtGeneration.Date), New MsgChartDataBatch.MarketData() {}, ldtGeneration)
+            Assert.Equal(ldtGeneration, loCache.RetrieveMaxCacheGeneration())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = loCulture
+            Data.SQLite.SQLiteConnection.ClearAllPools()
+            Try : IO.Directory.Delete(lsDir, True) : Catch : End Try
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChartDataCache_StartupPurgeKeepsRecentPartOfSpan()
+        Dim lsDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "t4cache-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(lsDir)
+        Try
+            Dim lsFile As String = IO.Path.Combine(lsDir, "chart_data.api.dat")
+            ChartDataCacheManager.CheckCacheFile(lsFile)
+            Dim loCache As New ChartDataCacheManager(lsFile)
+            ' Ticks are kept 90 days: a span from 100 to 10 days back keeps its last 81 days.
+            Dim loSpan As New DateRange(Date.Today.AddDays(-100), Date.Today.AddDays(-10))
+            loCache.CacheChartBatchData("EX", "CT", "M1", ChartDataType.Ticks, Date.MinValue, Date.MinValue, loSpan, New MsgChartDataBatch.MarketData() {}, Date.UtcNow)
+            ChartDataCacheManager.CheckCacheFile(lsFile)
+            Dim loRange = Assert.Single(loCache.RetrieveBatchDateRanges("EX", "CT", "M1", ChartDataType.Ticks, Date.MinValue, Date.MinValue, loSpan))
+            Assert.Equal(New DateRange(Date.Today.AddDays(-90), loSpan.EndDate), loRange)
         Finally
             Data.SQLite.SQLiteConnection.ClearAllPools()
             Try : IO.Directory.Delete(lsDir, True) : Catch : End Try

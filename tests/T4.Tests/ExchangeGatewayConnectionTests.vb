@@ -153,4 +153,11 @@ Public Class ExchangeGatewayConnectionTests
         Assert.Equal("INSTRUMENT", Assert.IsType(Of MsgNtKNUpdate)(loMsgs(1)).DataType)
     End Sub
 
+    <Fact>
+    Public Sub NtKN_EscapedBackslashesDecodeOnce()
+        Dim loMsg = NtKNConnection2.GetMsgXML("{""path"":""C:\\new\\"",""next"":""x""}").FirstChild
+        Assert.Equal("C:\new\", loMsg.ChildNodes(0).Attributes("Value").Value)
+        Assert.Equal("next", loMsg.ChildNodes(1).Attributes("Key").Value)
+    End Sub
+
 End Class

@@ -99,6 +99,27 @@ Public Class HostServerTests
     End Sub
 
     <Fact>
+    Public Sub AdditionalUser_WithLongPassword_LogsIn_AndItsAccountJoinsTheSortedList()
+        Const LongPassword As String = "a-passphrase-of-30-characters"
+        Using loServer = NewServer()
+            loServer.AddUser(Firm, "trader2", LongPassword, "|Trading|")
+            loServer.AddAccount("trader2", "ACC2", "1002", "Account Two", 50000D)
+            Dim loResult As LoginResult
+            Dim loHost = Connect(Password, loResult)
+            Try
+                Assert.Equal({"ACC1"}, loHost.Accounts.GetSortedList().Select(Function(a) a.AccountID).ToArray())
+                Dim loResponse As LoginResponseEventArgs = Nothing
+                loHost.Users.LoginUser("trader2", LongPassword, Sub(e) loResponse = e)
+                WaitFor(Function() loResponse IsNot Nothing, "no login response for trader2")
+                Assert.Equal(LoginResult.Success, loResponse.Result)
+                Assert.Equal({"ACC1", "ACC2"}, loHost.Accounts.GetSortedList().Select(Function(a) a.AccountID).ToArray())
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SubscribedMarket_GetsDepthAndTrades()
         Const MarketID As String = "XCME_Eq ES (M27)"
         Using loServer = NewServer()

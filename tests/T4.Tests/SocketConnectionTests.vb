@@ -52,4 +52,34 @@ Public Class SocketConnectionTests
             loListener.Stop()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SocketConnection_DropsLinkOnNegativeDataLength()
+        Dim loListener As New TcpListener(IPAddress.Loopback, 0)
+        loListener.Start()
+        Dim loPeer As New TcpClient()
+        Dim loServer As Connection = Nothing
+        Try
+            Dim loConfig As New Hashtable From {{"Type", "SocketConnection"}, {"Timer", "1000"}, {"MaxPendingHeartbeats", "0"}}
+            loPeer.Connect(IPAddress.Loopback, CType(loListener.LocalEndpoint, IPEndPoint).Port)
+            Dim loAccept = loListener.AcceptSocketAsync()
+            Assert.True(loAccept.Wait(TimeSpan.FromSeconds(60)), "the peer did not connect")
+            Dim loDropped As New Threading.ManualResetEventSlim(False)
+            loServer = New SocketConnection(loAccept.Result, New ConnectionSvrConfiguration.ConnectionServer(loConfig), False)
+            AddHandler loServer.Disconnected, Sub() loDropped.Set()
+            loServer.ReadyForMessages = True
+
+            ' A whole header whose data length is -5, then four more bytes.
+            Dim loFrame As New IO.MemoryStream()
+            Dim loWriter As New IO.BinaryWriter(loFrame)
+            loWriter.Write(Text.Encoding.ASCII.GetBytes("8=T4|")) : loWriter.Write(0L) : loWriter.Write(0S) : loWriter.Write(0S) : loWriter.Write(-5) : loWriter.Write(0)
+            loPeer.GetStream().Write(loFrame.ToArray(), 0, CInt(loFrame.Length))
+
+            Assert.True(loDropped.Wait(TimeSpan.FromSeconds(30)), "the link was not dropped")
+        Finally
+            If loServer IsNot Nothing Then loServer.Disconnect() : loServer.Dispose()
+            loPeer.Close()
+            loListener.Stop()
+        End Try
+    End Sub
 End Class

@@ -139,6 +139,10 @@ Public Class UtilityTests
             Assert.Equal(0.001D, New PercentOrNumber(loInfo, loContext).Value)
 
             Assert.Equal(New Price(4512.25D), Price.FromString("4512.25").Value)
+
+            Dim loStrike As New ContractStrikeDetails("R=CME|ES|x;BC=1.5")
+            Assert.Equal(1D, loStrike.ReferenceRatio)
+            Assert.Equal(1.5, loStrike.BasisCash)
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = loCulture
         End Try
