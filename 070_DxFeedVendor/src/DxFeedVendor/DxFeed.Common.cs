@@ -641,28 +641,33 @@ namespace DxFeedVendor
 
 			CandleSymbol candleSymbol = this.userActiveSubscriptionManager.GetCandleSymbol(new GetCandleSymbolParameters(parameters.SymbolId));
 
-			switch (parameters.SubscribeType)
+			// Symbols are subscribed from several threads at once (a watchlist loading its symbols while a DOM opens), and the
+			// client keeps its subscriptions in plain dictionaries: one change at a time, or one symbol's entry is lost.
+			lock (client)
 			{
-				case SubscribeQuoteType.Quote:
-					client.SubscribeQuote(candleSymbol);
-					break;
-
-				case SubscribeQuoteType.MarketDepth:
-					// Depth is subscribed only for cached symbols that map to an order source for
-					// the current DOM aggregation setting.
-					if (!messageSymbolCache.TryGetValue(parameters.SymbolId, out var symbol))
+				switch (parameters.SubscribeType)
+				{
+					case SubscribeQuoteType.Quote:
+						client.SubscribeQuote(candleSymbol);
 						break;
 
-					if (symbol.ToDxFeedOrderSource(DomAggregationType) is OrderSource osource)
-					{
-						client.SubscribeOrderBook(candleSymbol, osource);
-					}
+					case SubscribeQuoteType.MarketDepth:
+						// Depth is subscribed only for cached symbols that map to an order source for
+						// the current DOM aggregation setting.
+						if (!messageSymbolCache.TryGetValue(parameters.SymbolId, out var symbol))
+							break;
 
-					break;
+						if (symbol.ToDxFeedOrderSource(DomAggregationType) is OrderSource osource)
+						{
+							client.SubscribeOrderBook(candleSymbol, osource);
+						}
 
-				case SubscribeQuoteType.Trade:
-					client.SubscribeTrade(candleSymbol);
-					break;
+						break;
+
+					case SubscribeQuoteType.Trade:
+						client.SubscribeTrade(candleSymbol);
+						break;
+				}
 			}
 		}
 
@@ -670,19 +675,22 @@ namespace DxFeedVendor
 		{
 			CandleSymbol candleSymbol = this.userActiveSubscriptionManager.GetCandleSymbol(new GetCandleSymbolParameters(parameters.SymbolId));
 
-			switch (parameters.SubscribeType)
+			lock (client)
 			{
-				case SubscribeQuoteType.Quote:
-					client.UnsubscribeQuote(candleSymbol);
-					break;
+				switch (parameters.SubscribeType)
+				{
+					case SubscribeQuoteType.Quote:
+						client.UnsubscribeQuote(candleSymbol);
+						break;
 
-				case SubscribeQuoteType.MarketDepth:
-					client.UnsubscribeOrderBook(candleSymbol);
-					break;
+					case SubscribeQuoteType.MarketDepth:
+						client.UnsubscribeOrderBook(candleSymbol);
+						break;
 
-				case SubscribeQuoteType.Trade:
-					client.UnsubscribeTrade(candleSymbol);
-					break;
+					case SubscribeQuoteType.Trade:
+						client.UnsubscribeTrade(candleSymbol);
+						break;
+				}
 			}
 		}
 
