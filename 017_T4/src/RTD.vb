@@ -153,8 +153,7 @@ Public Class RTD
                         ' FailAndRetry, and from the sixth on a backlog notification is queued
                         ' instead.
                         If mlRTDMessageBacklogFailedCount > 5 Then
-                            Dim loNotify As New Messages.MsgNotification
-                            loNotify.Text = "RTDServer::OnReceiveQueue Message backlog."
+                            Dim loNotify As New MsgRTDNotification("", "", False, "RTDServer::OnReceiveQueue Message backlog.")
                             Dim loData As UpdateData = Nothing
                             If TryProcessNotification(loNotify, loData) Then
                                 ' Keyed by TopicID, so a later message for the same topic in
@@ -273,25 +272,16 @@ Public Class RTD
     Private Function TryProcessNotification(ByVal poMessage As Message, ByRef data As UpdateData) As Boolean
         Dim lbSuccess As Boolean = False
         Dim loNotification As MsgRTDNotification = TryCast(poMessage, MsgRTDNotification)
-        Dim loPlainNotification As Messages.MsgNotification = TryCast(poMessage, Messages.MsgNotification)
         Dim loTopic As Topic = Nothing
-        If loNotification IsNot Nothing OrElse loPlainNotification IsNot Nothing Then
-            Dim lsText As String
-            If loNotification IsNot Nothing Then
-                lsText = loNotification.Text
-            Else
-                lsText = loPlainNotification.Text
-            End If
+        If loNotification IsNot Nothing Then
             SyncLock moTopicsByKey
                 If moTopicsByKey.TryGetValue("Notifications", loTopic) Then
-                    data = New UpdateData(loTopic.TopicID, lsText)
+                    data = New UpdateData(loTopic.TopicID, loNotification.Text)
                     lbSuccess = True
                 End If
             End SyncLock
         End If
-        If loNotification IsNot Nothing Then
-            Tracing.InfoTrace(String.Format("Host::TryProcessNotification Important: {0} Notification: {1}", loNotification.Important, loNotification.Text), "T4RTDServer")
-        End If
+        Tracing.InfoTrace(String.Format("Host::TryProcessNotification Important: {0} Notification: {1}", loNotification.Important, loNotification.Text), "T4RTDServer")
         Return lbSuccess
 
     End Function

@@ -528,8 +528,8 @@ Public Class MsgFirmSnapshot
       loContract.Margin = poMessage.Margin
       loContract.MemberFee = poMessage.MemberFee
       loContract.StrategyMargin = poMessage.StrategyMargin
-      ' A new contract always counts as a change.
       loContract.Changed = False
+      ' A new contract always counts as a change.
       Me.Contracts(loContract.Key) = loContract
       lbChanged = True
     End If

@@ -270,8 +270,6 @@ Public Class AccountList
         ' Unlike the other handlers, details for an unknown account create it rather than
         ' being dropped.
         Dim oAccount = Me.Add(oMsg.AccountID, oMsg.Account)
-        ' A new or renamed account changes the sort order, so the cached list is discarded.
-        moSorted = Nothing
 
         oAccount.ProcessAccountDetails(oMsg)
 

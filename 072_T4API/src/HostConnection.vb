@@ -261,9 +261,7 @@ Class HostConnection
 
     Private Sub moConnection_Verify(ByVal psRemoteName As String, ByVal psDomainName As String, ByRef pbValid As Boolean) Handles moConnection.Verify
         If psRemoteName.StartsWith("CN=*.tradelink.example,") _
-          OrElse psRemoteName = "CN=*.tradelink.example" _
           OrElse psRemoteName.StartsWith("CN=*.sim.tradelink.example,") _
-          OrElse psRemoteName = "CN=*.sim.tradelink.example" _
           OrElse psRemoteName Like "*.tradelink.example" _
           OrElse psDomainName Like "*.tradelink.example" Then
             pbValid = True

@@ -167,7 +167,7 @@ public class OrderEntryPanelTests
 
         Click(panel, "cancel_near_selltext");
 
-        Assert.NotNull(WaitFor(() => Core.Instance.GetOrderById(placed.OrderId) == null ? placed : null));
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.GetOrderById(placed.OrderId) == null, 60000));
         panel.Dispose();
     }
 

@@ -100,7 +100,7 @@ Public Class HostServerTests
 
     <Fact>
     Public Sub AdditionalUser_WithLongPassword_LogsIn_AndItsAccountJoinsTheSortedList()
-        Const LongPassword As String = "a-passphrase-of-30-characters"
+        Const LongPassword As String = "a-passphrase-of-29-characters"
         Using loServer = NewServer()
             loServer.AddUser(Firm, "trader2", LongPassword, "|Trading|")
             loServer.AddAccount("trader2", "ACC2", "1002", "Account Two", 50000D)

@@ -6,7 +6,7 @@ Imports T4Server
 ''' 017's RTD server run as Excel runs it: this test does Excel's part (stubs/ExcelInterop's
 ''' interfaces): ServerStart with its callback, ConnectData for a market's best bid and last trade,
 ''' RefreshData on each UpdateNotify, ServerTerminate. The data comes from the T4 stand-in's feed,
-''' served on the loopback port the RTD server reads the T4 application's feed on (11123).
+''' served on the loopback port the RTD server reads the T4 application's feed on (11123, or a failover port).
 ''' </summary>
 Public Class RtdServerTests
 
@@ -27,10 +27,7 @@ Public Class RtdServerTests
 
     <Fact>
     Public Sub RtdServer_ShowsTheStandInsBidAndLast()
-        Using loServer As New Server()
-            loServer.AddExchange("CME_Eq", "CME Equity", ContractType.Future)
-            loServer.AddContract("CME_Eq", "ES", "E-mini S&P 500", ContractType.Future, "USD")
-            loServer.AddMarket("CME_Eq", "ES", MarketID, "ES Jun27", 20270618, 0.25D, 12.5)
+        Using loServer = StandIn()
             loServer.StartRtdFeed(11100 + CInt(APIServerType.rtd))
 
             Dim loRtd As New RTD()
@@ -45,20 +42,9 @@ Public Class RtdServerTests
                 loServer.SetDepth(MarketID, {New DepthLevel(4500D, 7)}, {New DepthLevel(4500.25D, 4)})
                 loServer.AddTrade(MarketID, Date.Now, 4500.25D, 2, BidOffer.Offer)
 
-                ' Excel's part: after an update notice it calls RefreshData and keeps each topic's latest value.
                 Dim loCells As New Dictionary(Of Integer, Object)
-                Dim ldtEnd = Date.UtcNow.AddSeconds(60)
-                While Not (Equals(4500D, If(loCells.ContainsKey(1), loCells(1), Nothing)) AndAlso Equals(4500.25D, If(loCells.ContainsKey(2), loCells(2), Nothing)))
-                    If Date.UtcNow > ldtEnd Then Assert.Fail("no bid and last: " & String.Join(", ", loCells.Select(Function(c) c.Key & "=" & Convert.ToString(c.Value))))
-                    If Interlocked.Exchange(loExcel.Updates, 0) > 0 Then
-                        Dim liCount As Integer
-                        Dim loArray = loRtd.RefreshData(liCount)
-                        For liIndex = 0 To liCount - 1
-                            loCells(CInt(loArray.GetValue(0, liIndex))) = loArray.GetValue(1, liIndex)
-                        Next
-                    End If
-                    Thread.Sleep(20)
-                End While
+                WaitForCell(loRtd, loExcel, loCells, 1, 4500D)
+                WaitForCell(loRtd, loExcel, loCells, 2, 4500.25D)
             Finally
                 loRtd.ServerTerminate()
             End Try

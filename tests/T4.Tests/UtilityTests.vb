@@ -21,21 +21,15 @@ Public Class UtilityTests
         loCsv.Append("ES") : loCsv.Append(4512.25D) : loCsv.Append("a, b")
         loCsv.NewLine()
         loCsv.Append("NQ") : loCsv.Append(15000) : loCsv.Append("")
+        loCsv.NewLine()
+        loCsv.Append("YM") : loCsv.Append(1) : loCsv.Append("6"" wide")
 
         Dim loReader As New CSVReader(loCsv.ToString(), True, True)
         Assert.Equal(New List(Of String) From {"Market", "Price", "Note"}, loReader.Header)
         Assert.Equal(New List(Of String) From {"ES", "4512.25", "a, b"}, loReader.ReadLine())
         Assert.Equal(New List(Of String) From {"NQ", "15000", ""}, loReader.ReadLine())
+        Assert.Equal(New List(Of String) From {"YM", "1", "6"" wide"}, loReader.ReadLine())
         Assert.Null(loReader.ReadLine())
-    End Sub
-
-    <Fact>
-    Public Sub Csv_QuoteInsideFieldRoundTrips()
-        Dim loCsv As New CSVBuilder(True, True)
-        loCsv.NewLine()
-        loCsv.Append("ES") : loCsv.Append("6"" wide")
-        Dim loReader As New CSVReader(loCsv.ToString(), False, True)
-        Assert.Equal(New List(Of String) From {"ES", "6"" wide"}, loReader.ReadLine())
     End Sub
 
     <Fact>

@@ -66,7 +66,6 @@ Public Class MsgMIAXOnyxComplexInstrumentDefinition
 #Region "Construction"
     Public Sub New()
         MyBase.New(MessageType.MIAXOnyxComplexInstrumentDefinition, MessageCategory.Misc)
-        Legs = New List(Of ComplexInstrumentLeg)
     End Sub
 
     Public Sub New(piMessageVersion As Short, pbData() As Byte)
@@ -87,6 +86,7 @@ Public Class MsgMIAXOnyxComplexInstrumentDefinition
         Currency = 85
         SettlementCurrency = 85
         MatchAlgorithm = OnyxMatchAlgorithm.Price
+        Legs = New List(Of ComplexInstrumentLeg)
     End Sub
 
     Protected Overrides Function BuildMessageBytes() As Byte()
@@ -115,8 +115,8 @@ Public Class MsgMIAXOnyxComplexInstrumentDefinition
         poWriter.Write(TradingCollarVariationType)
         WritePrice9(poWriter, TradingCollarVariation)
         poWriter.Write(Padding)
-        ' The leg count is one byte, so at most 255 legs fit. Legs is created by parsing or by the
-        ' parameterless constructor, so a message built in code starts with an empty list.
+        ' The leg count is one byte, so at most 255 legs fit. Legs is created by parsing or by
+        ' InitMessageData, so a message built in code starts with an empty list.
         poWriter.Write(CByte(Legs.Count))
         For Each lfDepth In Legs
             poWriter.Write(lfDepth.InstrumentID)

@@ -94,12 +94,12 @@ namespace PriceActionPlugin
                         pattern.OnProgressChanged += UpdateProgress;
                         var task = await pattern.CalculateProbability(instrument, cancellationTokenSource.Token);
                         OnNewPattern(this, task);
+                        // 100 is added per finished pattern, matching the maximum of 100 per pattern.
                         currentProgress += 100;
                         // Checked after the result is published, so the pattern that was running
                         // when Stop was called still reports its result.
                         cancellationTokenSource.Token.ThrowIfCancellationRequested();
                     }
-                    // 100 is added per finished pattern, matching the maximum of 100 per pattern.
                 }
             }
             catch (OperationCanceledException _) //When operation canceled by user:

@@ -262,7 +262,7 @@ namespace ScriptsLookupPlugin
                 // The delay runs on a thread-pool thread; the tree is repopulated through the
                 // window's dispatcher (input events arrive on the browser's event thread, which
                 // has no synchronization context).
-                ((INativeDispatcher)Window)?.Invoke(() =>
+                Window?.Invoke(() =>
                 {
                     if (!token.IsCancellationRequested)
                     {

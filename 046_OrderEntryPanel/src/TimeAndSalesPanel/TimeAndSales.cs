@@ -1518,7 +1518,7 @@ namespace TimeAndSalesPanel
                 switch (Information.Id)
                 {
                     case CLEAR_TABLE_HOT_KEY_ID:
-                        panel.table?.ClearAll();
+                        panel.OnClearTableItemClick(null);
                         break;
                     case AGGREGATE_TRADES_HOT_KEY_ID:
                         panel.AggregateTrades = !panel.AggregateTrades;

@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using System.Globalization;
 using TradingPlatform.BusinessLayer;
 using 낭;
 using a;
@@ -23,9 +22,7 @@ internal class TrailingOrderPlaceRequest : OrderPlaceRequest
 		}
 		if (order.TrailOffset.HasValue)
 		{
-			// The offset is formatted here with the invariant culture rather than through 낭냮.낿 like the
-			// other numbers.
-			dictionary[v.낭냊()] = $"{v.낭냻()}{order.TrailOffset.Value.ToString(CultureInfo.InvariantCulture)}";
+			dictionary[v.낭냊()] = v.낭냻() + 낭냮.낿(order.TrailOffset.Value);
 		}
 		return dictionary;
 	}

@@ -72,7 +72,6 @@ Public Class ZipUtil
                 ReDim Preserve lbDest(liDestLen - 1)
                 Return lbDest
             Else
-                CompressBytes = Nothing
                 Throw New Exception("zlib::compress returned " & retval.ToString())
             End If
         Catch ex As Exception

@@ -82,7 +82,7 @@ Namespace T4
                                 'Disk is too full, delete additional old files
                                 Trace.WriteLine(String.Format("FileUtil::DeleteOldFiles Current Free Disk Space: {0:#,###,##0}mb",
                                                 (decFreeDiskSpace / (1000 * 1000))), "Error")
-                            ElseIf iRun <= oDeleteItem.KeepOldFilesMaxDays Then
+                            Else
                                 Exit For 'Exit if no free disk space issue
                             End If
                         Else

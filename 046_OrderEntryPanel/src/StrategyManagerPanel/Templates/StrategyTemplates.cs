@@ -72,7 +72,6 @@ namespace StrategyManagerPanel.Templates
       {
         try
         {
-          isLoading = true;
           LoadTemplatesFromFolder();
         }
         catch (Exception ex)

@@ -314,7 +314,6 @@ Namespace T4.Connections
       Dim lsData As String = psData
 
       lsData = lsData.Replace("\""", """")   'el '"'  #x22
-      lsData = lsData.Replace("\\", "\")     'el '\'  #x5c
       lsData = lsData.Replace("\/", "/")     'el '/'  #x2f
       lsData = lsData.Replace("\b", vbBack)     'el '<backspace>' #x08
       lsData = lsData.Replace("\f", vbFormFeed)     'el '<formfeed>'  #x0c

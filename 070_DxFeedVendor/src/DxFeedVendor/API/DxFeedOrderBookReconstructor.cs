@@ -44,6 +44,9 @@ namespace DxFeedVendor.API
         {
             bool txPendings = order.EventFlags.HasFlag(EventFlag.TxPending);
             bool removeEvent = order.EventFlags.HasFlag(EventFlag.RemoveEvent);
+            // A snapshot starts from an empty book, so the order that begins it is stored after the clear.
+            if (this.checkSnapshotEventFlags && order.EventFlags.HasFlag(EventFlag.SnapshotBegin))
+                this.ClearState();
 
             var asksModified = false;
             var bidsModified = false;
@@ -73,14 +76,6 @@ namespace DxFeedVendor.API
             {
                 if (order.EventFlags.HasFlag(EventFlag.SnapshotBegin))
                 {
-                    this.ClearState();
-                    if (!removeEvent && !double.IsNaN(order.Price))
-                    {
-                        if (order.Side == Side.Buy)
-                            this.bidsDict[order.Index] = order;
-                        else if (order.Side == Side.Sell)
-                            this.asksDict[order.Index] = order;
-                    }
                     this.isSnapshot = true;
                     this.hasSnapshot = false;
                 }
