@@ -1,5 +1,5 @@
 // The market data subscription request of the web API (namespace MarketData2), absent from the repository.
-// Written from the vendor's use (QUAREVIAVendor.6.cs); field numbers are this program's own.
+// Written from the vendor's use (QUAREVIAVendor.Subscriptions.cs); field numbers are this program's own.
 using ProtoBuf;
 
 namespace MarketData2

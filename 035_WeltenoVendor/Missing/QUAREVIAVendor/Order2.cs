@@ -1,6 +1,6 @@
 // Order messages of the web API (namespace Order2) that the repository's Order2 files name and lack: the order
 // itself, its status with transactions and fills, the request envelope and the modify request. Written from the
-// vendor's use (QUAREVIAVendor.9/10/11/12/13.cs); field numbers are this program's own.
+// vendor's use (QUAREVIAVendor.Trading/OrderRequests/Converters/TradesAndReports/Messaging.cs); field numbers are this program's own.
 using System;
 using System.Collections.Generic;
 using ProtoBuf;

@@ -1,6 +1,6 @@
 // Trade routing messages of the web API (namespace TradeRouting2) that the repository lacks: trade subscriptions
 // (orders, positions, account summaries) with their status and snapshot-completion notices, position statuses with
-// their open positions and matched trades. Written from the vendor's use (QUAREVIAVendor.2/8/9/10/12/13.cs);
+// their open positions and matched trades. Written from the vendor's use (QUAREVIAVendor.Connection/History/Trading/OrderRequests/TradesAndReports/Messaging.cs);
 // field numbers are this program's own.
 using System;
 using System.Collections.Generic;

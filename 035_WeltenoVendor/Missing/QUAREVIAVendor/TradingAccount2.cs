@@ -1,5 +1,5 @@
 // Account information messages of the web API (namespace TradingAccount2), absent from the repository: the accounts
-// report the vendor turns into accounts (QUAREVIAVendor.3.cs) and the currency rates it turns into assets (.2.cs).
+// report the vendor turns into accounts (QUAREVIAVendor.Accounts.cs) and the currency rates it turns into assets (QUAREVIAVendor.Connection.cs).
 // Written from the callers; field numbers are this program's own.
 using System.Collections.Generic;
 using ProtoBuf;

@@ -1,6 +1,6 @@
 // Trading session messages of the web API (namespace TradingSession2) that the repository lacks: the session
 // information request and report with its segments, schedules, days and holidays. Written from the vendor's use
-// (QUAREVIAVendor.6.cs); offsets and dates are milliseconds; field numbers are this program's own.
+// (QUAREVIAVendor.Subscriptions.cs); offsets and dates are milliseconds; field numbers are this program's own.
 using System.Collections.Generic;
 using ProtoBuf;
 

@@ -1,4 +1,4 @@
-// Session messages of the web API that the repository's UserSession2 files lack (QUAREVIAVendor.2.cs, .13.cs):
+// Session messages of the web API that the repository's UserSession2 files lack (QUAREVIAVendor.Connection.cs, QUAREVIAVendor.Messaging.cs):
 // log off, the server's logged-off notice, ping/pong, and the password messages LogonRoutineServer.cs names.
 // Written from the callers; field numbers are this program's own.
 using ProtoBuf;

@@ -1,5 +1,5 @@
 // The web API's envelope messages, absent from the repository: one ClientMsg carries every request the vendor sends
-// over the WebSocket, one ServerMsg every reply and update it reads (QUAREVIAVendor.13.cs). Written from the vendor's
+// over the WebSocket, one ServerMsg every reply and update it reads (QUAREVIAVendor.Messaging.cs). Written from the vendor's
 // use; the field numbers are this program's own.
 using System.Collections.Generic;
 using ProtoBuf;

@@ -265,7 +265,7 @@ namespace Historical2
                 [ProtoEnum(Name = @"RESULT_CODE_INVALID_PARAMS")]
                 ResultCodeInvalidParams = 111,
 
-                // codes the vendor's time-and-sales handler names (QUAREVIAVendor.8.cs), absent here
+                // codes the vendor's time-and-sales handler names (QUAREVIAVendor.History.cs), absent here
                 ResultCodeInvalidConnectionType = 112,
                 ResultCodeInvalidSymbology = 113,
                 ResultCodeSessionLimitViolation = 114,
