@@ -85,7 +85,7 @@ namespace ChartPanel
 
         #region Protected fields
 
-        // chartpanel: ChartPanel.5.cs holds the fuller copy of this member; this one is not built (CHARTPANEL_SECOND_COPY is not defined)
+        // chartpanel: ChartPanel.Settings.cs holds the fuller copy of this member; this one is not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         public override IList<SettingItem> Settings
         {
@@ -107,7 +107,7 @@ namespace ChartPanel
         }
 
 #endif
-        // chartpanel: ChartPanel.8.cs holds these members too; this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
+        // chartpanel: ChartPanel.EmbeddedPanels.cs holds these members too; this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         private IPlugin TimeSalesPanel { get; set; }
         private IPlugin PowerTradesPanel { get; set; }
@@ -186,7 +186,7 @@ namespace ChartPanel
 
         private TimeZone previousTimeZone;
 
-        // chartpanel: ChartPanel.9.cs holds these fields (set true); this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
+        // chartpanel: ChartPanel.OrderEntryAndLinking.cs holds these fields (set true); this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         private bool showSideBar, showToolbar;
 #endif
@@ -201,7 +201,7 @@ namespace ChartPanel
         /// <summary>
         /// Only the chart model settings are saved per symbol.
         /// </summary>
-        // chartpanel: ChartPanel.9.cs holds the fuller copies of these members; these are not built (CHARTPANEL_SECOND_COPY is not defined)
+        // chartpanel: ChartPanel.OrderEntryAndLinking.cs holds the fuller copies of these members; these are not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         public override IList<SettingItem> SettingsForSymbol => new List<SettingItem>
         {
