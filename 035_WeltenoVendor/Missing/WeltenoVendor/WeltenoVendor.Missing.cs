@@ -15,10 +15,10 @@ namespace WeltenoVendor
             public const int ProductRmsInfo = 3;
         }
 
-        /// <summary>The state the orders-of-a-day request (axt) works with: the vendor, the account, the caller's token.</summary>
-        private sealed partial class cl
+        /// <summary>The state the orders-of-a-day request (RequestOrders) works with: the vendor, the account, the caller's token.</summary>
+        private sealed partial class OrdersOfDayRequest
         {
-            internal WeltenoVendor axr;
+            internal WeltenoVendor vendor;
             internal AccountInfo rAccount;
             internal CancellationToken cancellationToken;
         }

@@ -21,23 +21,23 @@ namespace WeltenoVendor
 
     public sealed partial class WeltenoVendor : Vendor
     {
-        private sealed partial class cl
+        private sealed partial class OrdersOfDayRequest
         {
             /// <summary>
             /// Asks for the account's orders on the given date and blocks for up to three minutes
             /// waiting for the reply.
             /// </summary>
-            internal IEnumerable<LineInfo> axt(DateTime curDate)
+            internal IEnumerable<LineInfo> RequestOrders(DateTime curDate)
             {
-                var waiter = new ResponseWaiter<OrderReplayInfo>((Interlocked.Increment(ref axr.requestId)));
+                var waiter = new ResponseWaiter<OrderReplayInfo>(Interlocked.Increment(ref vendor.requestId));
                 // Registered before the request is sent, so a reply that arrives quickly still
                 // finds its waiter.
-                axr.responcesCache[waiter.RequestId] = waiter;
-                axr.oEngine.replayHistoricalOrders(rAccount, curDate.ToString(R_DATE_FORMAT), waiter.RequestId);
+                vendor.responcesCache[waiter.RequestId] = waiter;
+                vendor.oEngine.replayHistoricalOrders(rAccount, curDate.ToString(R_DATE_FORMAT), waiter.RequestId);
                 waiter.WaitForResponse(TimeSpan.FromMinutes(3), cancellationToken);
                 // Removed whether the wait succeeded or not, so a timed-out waiter does not stay
                 // in the cache.
-                _ = axr.responcesCache.TryRemove(waiter.RequestId, out var _);
+                _ = vendor.responcesCache.TryRemove(waiter.RequestId, out var _);
                 // A timeout or an empty reply gives an empty sequence, never null.
                 return waiter.Response?.Orders ?? Array.Empty<LineInfo>();
             }
