@@ -1,4 +1,4 @@
-// The brokerage's order vocabulary that ElraZo.2.cs names (Constants, namespace ElraZo.Brokerage.Symbol): order classes,
+// The brokerage's order vocabulary that ElraZo.Trading.cs names (Constants, namespace ElraZo.Brokerage.Symbol): order classes,
 // sides, types, durations, statuses and the history event type of a trade. Absent from the repository; the values
 // are the brokerage REST API's documented request and reply values.
 namespace ElraZo.Brokerage.Symbol

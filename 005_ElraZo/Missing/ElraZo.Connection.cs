@@ -2,7 +2,7 @@
 // fields, GetVendorMetaData, Connect and Disconnect. The setting names are this build's own (the part's are in a
 // missing Language table). "Server URL" points the REST client and the two streams at another server; empty, the
 // brokerage's own hosts (sandbox or live by the "Connection" choice). Live connections open the market stream (read by
-// ElraZo.9's 낒) and the account stream (read by ElraZo.9's 낿, subscribed to order events); both report errors to 낿.
+// ElraZo.FinancialReportsAndStreams's 낒) and the account stream (read by ElraZo.FinancialReportsAndStreams's 낿, subscribed to order events); both report errors to 낿.
 using System.Collections.Concurrent;
 using System.Net.Http;
 using System.Net.Http.Headers;
@@ -36,7 +36,7 @@ namespace ElraZo
         /// <summary>The REST client; its BaseAddress is the server's root.</summary>
         private HttpClient 냊낮;
 
-        /// <summary>The name ElraZo.3/.10 give the REST client.</summary>
+        /// <summary>The name ElraZo.Reports and ElraZo.AsyncVendorApi give the REST client.</summary>
         private HttpClient _httpClient => 냊낮;
 
         private bool _isSandbox;

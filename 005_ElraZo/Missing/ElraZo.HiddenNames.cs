@@ -1,5 +1,5 @@
-// The names ElraZo.9.cs gives to members the vendor holds under plain names: 낿(order, account) is
-// BrokerageOrderToTPOpenOrder, 낿(position, account) BrokeragePositionToTPOpenPosition (ElraZo.2.cs).
+// The names ElraZo.FinancialReportsAndStreams.cs gives to members the vendor holds under plain names: 낿(order, account) is
+// BrokerageOrderToTPOpenOrder, 낿(position, account) BrokeragePositionToTPOpenPosition (ElraZo.Trading.cs).
 using ElraZo.RestApi.Models.Account.Orders;
 using ElraZo.RestApi.Models.Account.Position;
 using TradingPlatform.BusinessLayer.Integration;

@@ -1,7 +1,7 @@
 // The replies of the beta fundamentals endpoints that NorbefenHttpClientExtensions wraps: a JSON array with one report
 // per symbol, each carrying results whose tables hold the report. The ratios' tables are the part's RatioTable; the
-// corporate actions' tables (stock splits and mergers, the names ElraZo.6 reads) carry what Missing/Reports.cs reads;
-// the other builders that read tables are left out of this build (see ElraZo.csproj), so their tables carry no members. ElraZo.9's financial and earnings
+// corporate actions' tables (stock splits and mergers, the names ElraZo.ValuationAndCorporateActionReports reads) carry what Missing/Reports.cs reads;
+// the other builders that read tables are left out of this build (see ElraZo.csproj), so their tables carry no members. ElraZo.FinancialReportsAndStreams's financial and earnings
 // builders (낗, 냕; nothing in this build calls them) read another shape: statement and earning entries on the result,
 // each holding EarningReports values with plain figures and a Ratios table; those members are below, written from
 // their reads. The JSON names of that shape are not in the repository, so the members carry their C# names.

@@ -1,4 +1,4 @@
-// The names ElraZo.9.cs gives, in the hidden namespace 낤, to classes the part holds under plain names: 낤냟 is the REST
+// The names ElraZo.FinancialReportsAndStreams.cs gives, in the hidden namespace 낤, to classes the part holds under plain names: 낤냟 is the REST
 // calls (NorbefenHttpClientExtensions: 낿 one order, 낒 the positions, 낰 the financials), 낤냪 the account stream's
 // converter (MessageAccountConverter), 낤냧 the market stream's (MarketEventJsonConverter). Each passes on to the
 // class it names.

@@ -1,8 +1,8 @@
-// Helpers the financial and earnings report builders of ElraZo.9.cs (낗, 냕) call under hidden names: 寧어 and the index
+// Helpers the financial and earnings report builders of ElraZo.FinancialReportsAndStreams.cs (낗, 냕) call under hidden names: 寧어 and the index
 // 넌넌醴敎 (the fiscal month/quarter cells), 제어, 냀냎 and 넌化 (a figure with its ratio). They stand nowhere in the
 // repository and their calls do not tell what they compute, so none is guessed: each refuses (NotSupportedException),
 // which the builders catch and log, giving the report's header without rows. Nothing in this build calls the
-// builders (GenerateReport, ElraZo.3.cs, does not name them).
+// builders (GenerateReport, ElraZo.Reports.cs, does not name them).
 namespace ElraZo
 {
     internal static class ReportHelpers

@@ -1,11 +1,11 @@
-// What the reports of ElraZo.3.cs (GetReportsMetaData, GenerateReport and its account builders) use and nothing in the
+// What the reports of ElraZo.Reports.cs (GetReportsMetaData, GenerateReport and its account builders) use and nothing in the
 // repository defines: the report ids, the Resources names (the part's resource table is absent: setting, report and
 // column names are markers made from their names; the history event type asked for and kept is the brokerage's "trade"), the REST
 // names the account builders call, the rows their models give, and the 21 builders GenerateReport names that stand
 // nowhere. Those whose name and the part's REST calls tell the work are written: symbol look-up, book quote, option
 // expirations, chain and strikes, market calendar, time and sales (one-minute) and ticks over the connection's
 // intraday window, historical pricing (daily bars) and price (daily closes) of the past year, and from the
-// fundamentals the corporate calendar (rows as ElraZo.13's calendar closure builds them), fundamentals (valuation
+// fundamentals the corporate calendar (rows as ElraZo.StreamingRequests's calendar closure builds them), fundamentals (valuation
 // ratios), events (corporate actions: stock splits, mergers) and the Ids reports of the three (the ids each reply gives
 // the symbol). The others call nothing the part has and refuse with NotSupportedException: production type and status
 // (no call of the part answers either) and the three Changes reports (the part's fundamentals calls answer the current
@@ -54,7 +54,7 @@ namespace ElraZo
 
     public sealed partial class ElraZo
     {
-        /// <summary>The name ElraZo.3 gives the profile's account numbers.</summary>
+        /// <summary>The name ElraZo.Reports gives the profile's account numbers.</summary>
         private HashSet<string> _accountsIds => 냛냶;
 
         /// <summary>A report of the request's symbol: no columns without one; else the columns and the rows read.</summary>
@@ -196,7 +196,7 @@ namespace ElraZo
 
 namespace ElraZo.RestApi
 {
-    /// <summary>The account calls and rows the account reports of ElraZo.3 name (the part's REST calls under them).</summary>
+    /// <summary>The account calls and rows the account reports of ElraZo.Reports name (the part's REST calls under them).</summary>
     internal static class AccountReportCalls
     {
         /// <summary>A page of the account's history events of the type.</summary>
