@@ -1,5 +1,5 @@
 // The part names several of its own types under more than one name: the REST client (src/RestApi/Internal), the
-// older models (src/Data) and the readable models (src/*.cs, src/__*.cs) each use their own. These aliases point every
+// older models (src/Data) and the readable models (src/*.cs) each use their own. These aliases point every
 // name at the one type that holds what the callers use; no type is written twice.
 global using PolygonVendor.RestApi.Internal;
 global using ErrorEventArgs = SuperSocket.ClientEngine.ErrorEventArgs;
@@ -14,7 +14,7 @@ global using CryptoTradesResponse = PolygonVendor.Data.PolygonCryptoTicks;
 global using LastTradeResponse = PolygonVendor.Data.TradeLast;
 global using RestClient = PolygonVendor.RestApi.Internal.PolygonRestClient;
 
-// The readable models' names (src/__.3.cs) for the tick batches and their bases.
+// The readable models' names (src/PolygonMessagesAndResponses.cs) for the tick batches and their bases.
 global using PolygonStockTradesResponse = PolygonVendor.Data.PolygonTradesResponse;
 global using PolygonStockQuotesResponse = PolygonVendor.Data.PolygonQuotesResponse;
 global using PolygonTick = PolygonVendor.Data.PolygonTickMessage;
