@@ -1,4 +1,4 @@
-// Written for 056 from their use in TDAmeritradeVendor.9.cs (the streamer socket's message handler): the streamer's
+// Written for 056 from their use in TDAmeritradeVendor.StreamerMessages.cs (the streamer socket's message handler): the streamer's
 // service and command names it switches on, the parsers it hands each entry to, and the server time shift it keeps.
 // The names are the streamer's own, as the vendor's .7 file sends them ("LEVELONE_QUOTES", "SUBS", "GET",
 // "CHART_HISTORY_FUTURES"); account activity is the service Connect subscribes (a hidden string, a marker), and the

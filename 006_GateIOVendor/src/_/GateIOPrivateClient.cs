@@ -12,7 +12,7 @@ using TradingPlatform.BusinessLayer;
 
 namespace 낰
 {
-    class 낰낺 : global::냎.냎냽
+    class GateIOPrivateClient : global::냎.냎냽
     {
         #region 라이브러리 초기화
 
@@ -83,7 +83,7 @@ namespace 낰
         /// The key, secret and userId are kept for the life of the object and used to sign every
         /// request and subscription.
         /// </summary>
-        public 낰낺(string apiKey, string apiSecret, string userId, global::냎.냎냷 settings)
+        public GateIOPrivateClient(string apiKey, string apiSecret, string userId, global::냎.냎냷 settings)
             : base(settings)
         {
             this.apiKey = apiKey;

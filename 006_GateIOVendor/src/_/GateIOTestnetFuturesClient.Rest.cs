@@ -12,7 +12,7 @@ using TradingPlatform.BusinessLayer;
 
 namespace 냎
 {
-    internal partial class 냎낱
+    internal partial class GateIOTestnetFuturesClient
     {
         /// <summary>
         /// Contracts are fetched once per settlement root and tagged with it; any error on one root

@@ -6,7 +6,7 @@ using Newtonsoft.Json;
 
 namespace 냎
 {
-    internal partial class 냎낱
+    internal partial class GateIOTestnetFuturesClient
     {
         private readonly string apiKey;
         private readonly string apiSecret;
@@ -43,7 +43,7 @@ namespace 냎
         /// Builds the futures client for a key pair and endpoint set; the socket is created here
         /// but not opened until the connect overload runs.
         /// </summary>
-        public 냎낱(string key, string secret, 냎냷 endpoint)
+        public GateIOTestnetFuturesClient(string key, string secret, 냎냷 endpoint)
         {
             this.apiKey = key;
             this.apiSecret = secret;
