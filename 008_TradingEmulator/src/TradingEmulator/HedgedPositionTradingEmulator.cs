@@ -2,13 +2,13 @@ using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
-using 낒;
+using TradingEmulator.PositionKeeping;
 using TradingEmulator.EmulatorApi;
 
 namespace TradingEmulator;
 
 internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCalculator owner, string id)
-	: 낒낒(symbol, owner, id)
+	: PositionKeeper(symbol, owner, id)
 {
 	private readonly HedgeLeg buyLeg = new HedgeLeg
 	{
@@ -99,7 +99,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 			// and 3 at 110 give 530 / 5 = 106. If no lot was matched, closedQuantity is zero and
 			// this decimal division throws.
 			double openPrice = (double)(closedTrades.Sum((EmulatorBasedHelper.PriceLevelItem item) => (decimal)item.Price * (decimal)item.Size) / closedQuantity);
-			double grossPnl = 낒낒.낿(new PnLRequestParameters
+			double grossPnl = PositionKeeper.낿(new PnLRequestParameters
 			{
 				OpenPrice = openPrice,
 				ClosePrice = trade.Price,

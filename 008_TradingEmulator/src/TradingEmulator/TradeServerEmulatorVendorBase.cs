@@ -21,13 +21,13 @@ namespace TradingEmulator
 	/// Emulated broker base. It serves snapshot data, routes orders to per-symbol order holders,
 	/// and tracks positions per symbol and account.
 	/// </summary>
-	public abstract class TradeServerEmulatorVendorBase : Vendor, 낿.냅, TradingEmulator.Common.ICurrentTimeProvider
+	public abstract class TradeServerEmulatorVendorBase : Vendor, OrderMatching.IPositionKeeperProvider, TradingEmulator.Common.ICurrentTimeProvider
 	{
 		protected readonly ConcurrentDictionary<string, Quote> lastQuote;
-		private protected readonly ConcurrentDictionary<string, 낿.OrderMatchingEngine> orderHolders = new ConcurrentDictionary<string, 낿.OrderMatchingEngine>();
-		private readonly ConcurrentDictionary<string, 낒.낒낒> positionHolders = new ConcurrentDictionary<string, 낒.낒낒>();
-		private readonly ConcurrentDictionary<string, List<낒.낒낒>> accountPositionHolders = new ConcurrentDictionary<string, List<낒.낒낒>>();
-		private protected readonly ConcurrentDictionary<string, ConcurrentDictionary<string, 낒.낒낒>> symbolPositionHolders = new ConcurrentDictionary<string, ConcurrentDictionary<string, 낒.낒낒>>();
+		private protected readonly ConcurrentDictionary<string, OrderMatching.OrderMatchingEngine> orderHolders = new ConcurrentDictionary<string, OrderMatching.OrderMatchingEngine>();
+		private readonly ConcurrentDictionary<string, PositionKeeping.PositionKeeper> positionHolders = new ConcurrentDictionary<string, PositionKeeping.PositionKeeper>();
+		private readonly ConcurrentDictionary<string, List<PositionKeeping.PositionKeeper>> accountPositionHolders = new ConcurrentDictionary<string, List<PositionKeeping.PositionKeeper>>();
+		private protected readonly ConcurrentDictionary<string, ConcurrentDictionary<string, PositionKeeping.PositionKeeper>> symbolPositionHolders = new ConcurrentDictionary<string, ConcurrentDictionary<string, PositionKeeping.PositionKeeper>>();
 
 		protected readonly HashSet<string> subscribedLevel1Symbols = new HashSet<string>();
 		protected readonly HashSet<string> subscribedLevel2Symbols = new HashSet<string>();
@@ -45,7 +45,7 @@ namespace TradingEmulator
 		protected OrderHistorySaveManager ordersHistoryCache;
 		private OrdersHistoryStorage ordersHistoryStorage;
 		private CancellationTokenSource savingCancellation;
-		private readonly ConcurrentQueue<낒.낒냯> balanceRequests = new ConcurrentQueue<낒.낒냯>();
+		private readonly ConcurrentQueue<PositionKeeping.BalanceRequest> balanceRequests = new ConcurrentQueue<PositionKeeping.BalanceRequest>();
 
 		protected abstract string VendorName { get; }
 		protected abstract void SendLevel1(Quote quote);
@@ -381,7 +381,7 @@ namespace TradingEmulator
 
 				AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-				positionHolder = 낒.낒낒.낿(symbol, feeCalculator, messageAccount.AccountId);
+				positionHolder = PositionKeeping.PositionKeeper.낿(symbol, feeCalculator, messageAccount.AccountId);
 				positionHolder.낿(OnNewMessage);
 				positionHolder.낿(OnUnrealizedPnLChanged);
 
@@ -389,7 +389,7 @@ namespace TradingEmulator
 
 				if (accountPositionHolders.TryGetValue(orderRequest.Account.Id, out var siblings) == false)
 				{
-					siblings = new List<낒.낒낒>();
+					siblings = new List<PositionKeeping.PositionKeeper>();
 					accountPositionHolders[orderRequest.Account.Id] = siblings;
 				}
 
@@ -397,7 +397,7 @@ namespace TradingEmulator
 
 				if (symbolPositionHolders.TryGetValue(orderRequest.SymbolId, out var symbolHolders) == false)
 				{
-					symbolHolders = new ConcurrentDictionary<string, 낒.낒낒>();
+					symbolHolders = new ConcurrentDictionary<string, PositionKeeping.PositionKeeper>();
 					symbolPositionHolders[orderRequest.SymbolId] = symbolHolders;
 				}
 
@@ -434,7 +434,7 @@ namespace TradingEmulator
 
 				AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-				orderHolder = new 낿.OrderMatchingEngine(this, AccountInfoCalculatorsCache, symbol, this);
+				orderHolder = new OrderMatching.OrderMatchingEngine(this, AccountInfoCalculatorsCache, symbol, this);
 
 				orderHolder.NewQuote += OnNewQuote;
 				orderHolder.NewTrade += OnNewTrade;
@@ -488,7 +488,7 @@ namespace TradingEmulator
 
 						AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-						orderHolder = new 낿.OrderMatchingEngine(this, AccountInfoCalculatorsCache, symbol, this);
+						orderHolder = new OrderMatching.OrderMatchingEngine(this, AccountInfoCalculatorsCache, symbol, this);
 
 						orderHolder.NewQuote += OnNewQuote;
 						orderHolder.NewTrade += OnNewTrade;
@@ -526,7 +526,7 @@ namespace TradingEmulator
 
 							AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-							positionHolder = 낒.낒낒.낿(symbol, feeCalculator, messageAccount.AccountId);
+							positionHolder = PositionKeeping.PositionKeeper.낿(symbol, feeCalculator, messageAccount.AccountId);
 
 							positionHolder.낿(OnNewMessage);
 							positionHolder.낿(OnUnrealizedPnLChanged);
@@ -535,7 +535,7 @@ namespace TradingEmulator
 
 							if (accountPositionHolders.TryGetValue(placeOrderRequestParameters.Account.Id, out var siblings) == false)
 							{
-								siblings = new List<낒.낒낒>();
+								siblings = new List<PositionKeeping.PositionKeeper>();
 								accountPositionHolders[placeOrderRequestParameters.Account.Id] = siblings;
 							}
 
@@ -543,7 +543,7 @@ namespace TradingEmulator
 
 							if (symbolPositionHolders.TryGetValue(placeOrderRequestParameters.SymbolId, out var symbolHolders) == false)
 							{
-								symbolHolders = new ConcurrentDictionary<string, 낒.낒낒>();
+								symbolHolders = new ConcurrentDictionary<string, PositionKeeping.PositionKeeper>();
 								symbolPositionHolders[placeOrderRequestParameters.SymbolId] = symbolHolders;
 							}
 
@@ -681,7 +681,7 @@ namespace TradingEmulator
 
 					switch (request)
 					{
-						case 낒.낒냤 changeAccountBalanceRequest:
+						case PositionKeeping.DepositRequest changeAccountBalanceRequest:
 							{
 								accountInfoCalculator.CalcBalanceDeposit(changeAccountBalanceRequest.Amount, changeAccountBalanceRequest.AssetId);
 
@@ -690,7 +690,7 @@ namespace TradingEmulator
 										$"{DataChangeUtilities.냩()}{request.Amount.Format(CoreMath.GetValuePrecision((decimal)asset.MinimumChange), false)}{DataChangeUtilities.냗()}{asset}{DataChangeUtilities.냿()}{account.AccountName}{DataChangeUtilities.낫()}{account.AccountId}{DataChangeUtilities.넊()}"));
 								break;
 							}
-						case 낒.낒냡 withdrawRequest:
+						case PositionKeeping.WithdrawalRequest withdrawRequest:
 							{
 								accountInfoCalculator.CalcBalanceWithdraw(withdrawRequest.Amount, withdrawRequest.AssetId);
 
@@ -739,7 +739,7 @@ namespace TradingEmulator
 					_ => double.NaN
 				};
 			}
-			var posHolders = 낒.낒낒.낿(parameters, messageSymbol);
+			var posHolders = PositionKeeping.PositionKeeper.낿(parameters, messageSymbol);
 
 			double feeValue = 0;
 			if (feeCalculators.TryGetValue(parameters.Symbol.Id, out var calculator))
@@ -763,7 +763,7 @@ namespace TradingEmulator
 			return symbolId + DataChangeUtilities.넇() + accountId;
 		}
 
-		bool 낿.냅.낿(string symbolId, string accountId, out 낒.낒낒 holder)
+		bool OrderMatching.IPositionKeeperProvider.낿(string symbolId, string accountId, out PositionKeeping.PositionKeeper holder)
 		{
 			string key = Key(symbolId, accountId);
 			return positionHolders.TryGetValue(key, out holder);
@@ -1014,7 +1014,7 @@ namespace TradingEmulator
 		/// </summary>
 		private void Deposit(IList<SettingItem> l)
 		{
-			this.balanceRequests.Enqueue(new 낒.낒냤
+			this.balanceRequests.Enqueue(new PositionKeeping.DepositRequest
 			{
 				AccountId = l.GetItemByPath(DataChangeUtilities.냝())?.GetValue<Account>()?.Id, 
 				Amount = l.GetItemByPath(DataChangeUtilities.냜())?.GetValue<double>() ?? 0, 
@@ -1023,7 +1023,7 @@ namespace TradingEmulator
 		}
 		private void Withdraw(IList<SettingItem> l)
 		{
-			this.balanceRequests.Enqueue(new 낒.낒냡
+			this.balanceRequests.Enqueue(new PositionKeeping.WithdrawalRequest
 			{
 				AccountId = l.GetItemByPath(DataChangeUtilities.냝())?.GetValue<Account>()?.Id, 
 				Amount = l.GetItemByPath(DataChangeUtilities.냜())?.GetValue<double>() ?? 0, 

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using EmulatorBasedHelper;
-using 낒;
+using TradingEmulator.PositionKeeping;
 using TradingPlatform.BusinessLayer.Integration;
 
 namespace TradingEmulator.Clearing
@@ -19,7 +19,7 @@ namespace TradingEmulator.Clearing
 
         #endregion
 
-        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes)
+        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<PositionKeeper> positionGroups, OrderMatching.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes)
         {
             return Array.Empty<Message>();
         }

@@ -2,10 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using EmulatorBasedHelper;
-using 낒;
+using TradingEmulator.PositionKeeping;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
-using 낿;
+using TradingEmulator.OrderMatching;
 
 namespace TradingEmulator.Clearing
 {
@@ -27,7 +27,7 @@ namespace TradingEmulator.Clearing
 
         #region Abstract methods
 
-        internal abstract IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes);
+        internal abstract IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<PositionKeeper> positionGroups, OrderMatching.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes);
 
         #endregion
 

@@ -2,8 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using EmulatorBasedHelper;
-using 낒;
-using 낿;
+using TradingEmulator.PositionKeeping;
+using TradingEmulator.OrderMatching;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
@@ -33,7 +33,7 @@ namespace TradingEmulator.Clearing
 
         #endregion
 
-        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<낒낒> positionGroups, 낿.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes)
+        internal override IEnumerable<Message> 낿(DomWrapper dom, IEnumerable<PositionKeeper> positionGroups, OrderMatching.OrderMatchingEngine requestProcessor, ICollection<DomWrapper> additionalQuotes)
         {
             var isClearingNow = IsActivateClearing(dom);
 

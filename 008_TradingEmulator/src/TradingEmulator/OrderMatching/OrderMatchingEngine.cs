@@ -10,7 +10,7 @@ using EmulatorBasedHelper;
 using TradingEmulator.AccountInfo;
 using TradingEmulator.EmulatorApi;
 
-namespace 낿;
+namespace TradingEmulator.OrderMatching;
 
 internal sealed class OrderMatchingEngine
 {
@@ -23,13 +23,13 @@ internal sealed class OrderMatchingEngine
     private readonly List<MessageOpenOrder> openOrders = new();
     private readonly ConcurrentQueue<RequestParameters> pendingRequests = new();
     private readonly ConcurrentDictionary<long, string> requestOrderIds = new();
-    private readonly 냅 emulatorBridge;
+    private readonly IPositionKeeperProvider emulatorBridge;
     private readonly IDictionary<string, AccountInfoCalculatorBase> infoCalculators;
     private readonly HashSet<string> cancelledGroupOrderIds = new();
     private DateTime CurrentDateTime => timeProvider.CurrentDateTimeUTC;
 
     public OrderMatchingEngine(
-        냅 emulatorBridge,
+        IPositionKeeperProvider emulatorBridge,
         IDictionary<string, AccountInfoCalculatorBase> infoCalculators,
         MessageSymbol messageSymbol,
         TradingEmulator.Common.ICurrentTimeProvider timeProvider)
@@ -146,7 +146,7 @@ internal sealed class OrderMatchingEngine
                     var messageOpenOrder = CreateOpenOrder(r);
                     if (!string.IsNullOrEmpty(r.PositionId))
                     {
-                        if (!emulatorBridge.낿(messageOpenOrder.SymbolId, messageOpenOrder.AccountId, out 낒.낒낒 netPositionCalculator))
+                        if (!emulatorBridge.낿(messageOpenOrder.SymbolId, messageOpenOrder.AccountId, out PositionKeeping.PositionKeeper netPositionCalculator))
                         {
                             this.NewMessage?.Invoke(MessageDealTicket.CreateRefuseDealTicket(a.aa.냎()));
                             return;
@@ -297,7 +297,7 @@ internal sealed class OrderMatchingEngine
 
             case ClosePositionRequestParameters r:
                 {
-                    if (!emulatorBridge.낿(this.messageSymbol.Id, r.Position.Account.Id, out 낒.낒낒 netPositionCalculator))
+                    if (!emulatorBridge.낿(this.messageSymbol.Id, r.Position.Account.Id, out PositionKeeping.PositionKeeper netPositionCalculator))
                     {
                         this.NewMessage?.Invoke(MessageDealTicket.CreateRefuseDealTicket(a.aa.냎()));
                         return;
@@ -403,7 +403,7 @@ internal sealed class OrderMatchingEngine
         AccountInfoCalculatorBase infoCalculator;
         this.infoCalculators.TryGetValue(messageOpenOrder.AccountId, out infoCalculator);
 
-        낒.낒낒 netPositionCalculator;
+        PositionKeeping.PositionKeeper netPositionCalculator;
         this.emulatorBridge.낿(messageSymbol.Id, messageOpenOrder.AccountId, out netPositionCalculator);
         var priceLevelsCollection = quotePriceType switch
         {
@@ -685,7 +685,7 @@ internal sealed class OrderMatchingEngine
         infoCalculator.UpdateReservedByOrderRemove(messageOpenOrder, this.messageSymbol);
     }
 
-    private void PlaceStopLossTakeProfit(MessageOpenOrder messageOpenOrder, MessageTrade trade, 낒.낒낒 netPositionCalculator)
+    private void PlaceStopLossTakeProfit(MessageOpenOrder messageOpenOrder, MessageTrade trade, PositionKeeping.PositionKeeper netPositionCalculator)
     {
         // Brackets are created only for orders that open a position. An order tied to an existing
         // position gets none.

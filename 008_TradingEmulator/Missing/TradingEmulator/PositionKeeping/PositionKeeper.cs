@@ -1,4 +1,4 @@
-// Base of the per-symbol, per-account position keepers (낒냣 for one netted position, HedgedPositionTradingEmulator for a
+// Base of the per-symbol, per-account position keepers (NettingPositionKeeper for one netted position, HedgedPositionTradingEmulator for a
 // buy and a sell leg). Not in the repository; written from its callers: the vendor base creates one per symbol and
 // account, the order matching engine feeds it fills and books, clearing charges swaps and delivers positions.
 #nullable enable
@@ -7,9 +7,9 @@ using TradingEmulator.EmulatorApi;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
-namespace 낒;
+namespace TradingEmulator.PositionKeeping;
 
-internal abstract class 낒낒
+internal abstract class PositionKeeper
 {
     /// <summary>The symbol the positions are in.</summary>
     protected readonly MessageSymbol 냼넍;
@@ -23,7 +23,7 @@ internal abstract class 낒낒
     private event Action<Message>? MessageRaised;
     private event Action<string, PnL, PnL>? PnLChanged;
 
-    protected 낒낒(MessageSymbol symbol, IFeeCalculator? feeCalculator, string accountId)
+    protected PositionKeeper(MessageSymbol symbol, IFeeCalculator? feeCalculator, string accountId)
     {
         this.냼넍 = symbol;
         this.냼냅 = feeCalculator;
@@ -122,12 +122,12 @@ internal abstract class 낒낒
     /// Creates the keeper for the symbol's netting: a buy and a sell leg where the symbol holds several positions, one
     /// netted position otherwise.
     /// </summary>
-    internal static 낒낒 낿(MessageSymbol symbol, IFeeCalculator? feeCalculator, string accountId)
+    internal static PositionKeeper 낿(MessageSymbol symbol, IFeeCalculator? feeCalculator, string accountId)
     {
         if (symbol.NettingType == NettingType.MultiPosition)
             return new TradingEmulator.HedgedPositionTradingEmulator(symbol, feeCalculator!, accountId);
 
-        return new 낒냣(symbol, feeCalculator!, accountId);
+        return new NettingPositionKeeper(symbol, feeCalculator!, accountId);
     }
 
     /// <summary>

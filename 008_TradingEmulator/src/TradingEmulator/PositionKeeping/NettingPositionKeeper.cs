@@ -1,4 +1,4 @@
-namespace 낒;
+namespace TradingEmulator.PositionKeeping;
 
 using EmulatorBasedHelper;
 using TradingPlatform.BusinessLayer;
@@ -6,7 +6,7 @@ using TradingPlatform.BusinessLayer.Integration;
 using TradingEmulator.EmulatorApi;
 
 /// <inheritdoc />
-internal sealed class 낒냣 : 낒낒
+internal sealed class NettingPositionKeeper : PositionKeeper
 {
     private readonly TradingEmulator.HedgeLeg state;
     private readonly string positionId;
@@ -24,12 +24,12 @@ internal sealed class 낒냣 : 낒낒
     }
 
     /// <summary>
-    /// Initializes a new instance of the <see cref="낒냣"/> class.
+    /// Initializes a new instance of the <see cref="NettingPositionKeeper"/> class.
     /// </summary>
     /// <param name="symbol">Symbol.</param>
     /// <param name="logger">Logger.</param>
     /// <param name="id">Id.</param>
-    public 낒냣(MessageSymbol symbol, IFeeCalculator logger, string id)
+    public NettingPositionKeeper(MessageSymbol symbol, IFeeCalculator logger, string id)
         : base(symbol, logger, id)
     {
         this.positionId = Guid.NewGuid().ToString();
@@ -122,7 +122,7 @@ internal sealed class 낒냣 : 낒낒
             // give (200 + 330) / 5 = 106. This divides by the matched quantity, so it depends on
             // at least one open lot existing whenever a position exists.
             var openPrice = (double)(tradesToClose.Sum(item => (decimal)item.Price * (decimal)item.Size) / closeQuantity);
-            var price = 낒낒.낿(
+            var price = PositionKeeper.낿(
                 new PnLRequestParameters
                 {
                     OpenPrice = openPrice,

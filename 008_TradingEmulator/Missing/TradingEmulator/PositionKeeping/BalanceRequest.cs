@@ -1,8 +1,8 @@
 // A deposit or withdrawal queued from the account operations form and applied on the next book (not in the repository;
 // written from TradeServerEmulatorVendorBase.Deposit/Withdraw/ProcessBalanceRequests).
-namespace 낒;
+namespace TradingEmulator.PositionKeeping;
 
-internal abstract class 낒냯
+internal abstract class BalanceRequest
 {
     public string AccountId { get; set; }
     public double Amount { get; set; }

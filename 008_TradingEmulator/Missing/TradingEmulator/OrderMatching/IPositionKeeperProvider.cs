@@ -1,8 +1,8 @@
 // The emulator bridge the order matching engine asks for a symbol and account's position keeper (not in the repository;
 // written from OrderMatchingEngine and TradeServerEmulatorVendorBase, which implements it).
-namespace 낿;
+namespace TradingEmulator.OrderMatching;
 
-internal interface 냅
+internal interface IPositionKeeperProvider
 {
-    bool 낿(string symbolId, string accountId, out 낒.낒낒 holder);
+    bool 낿(string symbolId, string accountId, out PositionKeeping.PositionKeeper holder);
 }

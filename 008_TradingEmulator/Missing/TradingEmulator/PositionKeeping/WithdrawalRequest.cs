@@ -1,0 +1,6 @@
+// A queued withdrawal (see BalanceRequest).
+namespace TradingEmulator.PositionKeeping;
+
+internal sealed class WithdrawalRequest : BalanceRequest
+{
+}
