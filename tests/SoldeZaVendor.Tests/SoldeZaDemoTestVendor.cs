@@ -4,11 +4,11 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace SoldeZaVendor.Tests;
 
 /// <summary>
-/// The vendor's demo trading implementation (넌냠, to which PrinoZo hands a demo connection) as the vendor of the tests'
+/// The vendor's demo trading implementation (SoldeZaTradingVendor, to which PrinoZo hands a demo connection) as the vendor of the tests'
 /// connections; PrinoZo itself ends the process at its guard. Its client takes the server's addresses when it is
 /// made (before the connection's settings reach it), so they come from Server.
 /// </summary>
-internal sealed class SoldeZaDemoTestVendor : 넌.넌냠
+internal sealed class SoldeZaDemoTestVendor : 넌.SoldeZaTradingVendor
 {
     public const string Name = "SoldeZa demo (trading implementation)";
 

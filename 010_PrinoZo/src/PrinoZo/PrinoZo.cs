@@ -157,11 +157,11 @@ namespace PrinoZo
             }
             else if (connectionType == a.u.납())
             {
-                internalVendor = new 넌.넌냠(WithAddresses(SoldeZaConfig.Demo, connectRequestParameters));
+                internalVendor = new 넌.SoldeZaTradingVendor(WithAddresses(SoldeZaConfig.Demo, connectRequestParameters));
             }
             else if (connectionType == a.u.낷())
             {
-                internalVendor = new 넌.넌냠(WithAddresses(SoldeZaConfig.Real, connectRequestParameters));
+                internalVendor = new 넌.SoldeZaTradingVendor(WithAddresses(SoldeZaConfig.Real, connectRequestParameters));
             }
             else
             {

@@ -12,16 +12,16 @@ namespace 넌;
 
 /// <summary>
 /// The vendor's trading connection, on the demo or the real server with the user's login (the facade names it
-/// 넌.넌냠; the class is not in the repository): the market data of SoldeZaHistory, plus the user's account and orders.
+/// 넌.SoldeZaTradingVendor; the class is not in the repository): the market data of SoldeZaHistory, plus the user's account and orders.
 /// An order exchanges the selling currency for the buying one: a buy of BTCEUR buys BTC with EUR.
 /// </summary>
-internal class 넌냠 : SoldeZaHistory
+internal class SoldeZaTradingVendor : SoldeZaHistory
 {
     private string userName;
     private readonly HashSet<long> reportedFills = new();
     private readonly HashSet<string> closedOrders = new();
 
-    public 넌냠(SoldeZaConfig config)
+    public SoldeZaTradingVendor(SoldeZaConfig config)
         : base(config)
     {
     }
