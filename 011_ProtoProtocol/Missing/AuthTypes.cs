@@ -1,4 +1,4 @@
-// The login types that src/MelviRio/Authorization.cs and MelviRio.2.cs name and the part does not hold, written from
+// The login types that src/MelviRio/Authorization.cs and MelviRioDataVendor.cs name and the part does not hold, written from
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 // their callers: setting and header names, the login request and reply, the environment.

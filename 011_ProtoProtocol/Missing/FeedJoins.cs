@@ -1,7 +1,7 @@
 // The hidden-name classes that src/MelviRio/MelviRio.cs calls through aliases (FeedAuthManager, FeedLoginResult,
 // FeedConnectionType, FeedDataVendor, FeedTradingAccessor, FeedTradingVendor, AssemblyResolver,
 // AuthenticodeValidator); they are absent, and are joined here to the part's own classes: the login (Authorization),
-// the dxFeed data vendor (MelviRio.2.cs), the wire client (WSSClient), the trading vendor (ProtoApi.ProtoVendor) and
+// the dxFeed data vendor (MelviRioDataVendor.cs), the wire client (WSSClient), the trading vendor (ProtoApi.ProtoVendor) and
 // the integrity guards (PluginIntegrity).
 using System.Reflection;
 using MelviRio;
@@ -47,7 +47,7 @@ namespace 낗
         public static void 낿(Assembly core, Assembly own) => PluginIntegrity.AssemblyIdentityCheck.EnsureSameIdentity(core, own);
     }
 
-    /// <summary>The dxFeed data vendor of a login (MelviRio.2.cs).</summary>
+    /// <summary>The dxFeed data vendor of a login (MelviRioDataVendor.cs).</summary>
     internal class 낗냥 : MelviRioDataVendor, TradingPlatform.BusinessLayer.Integration.IHistoryVendor,
         TradingPlatform.BusinessLayer.Integration.IQuoteVendor, TradingPlatform.BusinessLayer.Integration.ISymbolVendor,
         TradingPlatform.BusinessLayer.Integration.IVolumeAnalysisVendor

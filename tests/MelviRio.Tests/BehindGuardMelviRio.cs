@@ -81,7 +81,7 @@ public sealed class BehindGuardMelviRio : Vendor
 
 /// <summary>
 /// The part's market-data side behind 070's integrity guard: MelviRio's login (낗냦, pointed at the stub by
-/// SettingsNames.AuthUrl), then what MelviRioDataVendor (MelviRio.2.cs) does with its token after that guard: the
+/// SettingsNames.AuthUrl), then what MelviRioDataVendor does with its token after that guard: the
 /// same token-path settings (the login's token, its allowed exchanges, the environment) given to 070's
 /// DxFeedRealVendor, whose messages it re-raises and to which it forwards the core's calls.
 /// </summary>
