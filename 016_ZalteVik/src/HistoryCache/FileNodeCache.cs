@@ -8,12 +8,12 @@ using App.Strings;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 
-namespace 낒
+namespace ZalteVik.HistoryCache
 {
 	/// <summary>
 	/// Keeps downloaded pieces as files under the platform temp folder, one folder for each host.
 	/// </summary>
-	internal class FileNodeCache : 낒넂
+	internal class FileNodeCache : IFileNodeCache
 	{
 		private class CachedFile
 		{

@@ -1,6 +1,6 @@
 using CsvHelper.Configuration.Attributes;
 
-namespace 낒
+namespace ZalteVik.HistoryCache
 {
 	/// <summary>
 	/// One instrument row from the CSV. Each column is mapped by header name and kept as raw text,

@@ -18,7 +18,7 @@ using CsvHelper.Configuration.Attributes;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Utils;
 
-namespace 낒
+namespace ZalteVik.HistoryCache
 {
 	/// <summary>
 	/// Base for loaders that read a history as daily Brotli-compressed CSV pieces, serving each
@@ -46,7 +46,7 @@ namespace 낒
 
 		private QCacheClient _client;
 
-		private 낒넂 _cache;
+		private IFileNodeCache _cache;
 
 		private readonly IDictionary<string, Task<IEnumerable<T>>> _pendingLoads;
 
@@ -56,7 +56,7 @@ namespace 낒
 
 		protected abstract IEnumerable<T> ReadRecords(CsvReader csvReader, Interval<DateTime> interval, CancellationToken cancellationToken);
 
-		protected HistoryCacheLoader(QCacheClient client, 낒넂 cache)
+		protected HistoryCacheLoader(QCacheClient client, IFileNodeCache cache)
 		{
 			_client = client;
 			_cache = cache;

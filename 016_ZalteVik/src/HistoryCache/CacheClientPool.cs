@@ -4,7 +4,7 @@ using System.IO;
 using App.Strings;
 using Quantower.API.Client.Business.Http;
 
-namespace 낒
+namespace ZalteVik.HistoryCache
 {
 	/// <summary>
 	/// One shared instance for each server endpoint, each with its own file cache folder named
@@ -12,7 +12,7 @@ namespace 낒
 	/// </summary>
 	internal class CacheClientPool<T> where T : class, IDisposable
 	{
-		private readonly Func<QCacheClient, 낒넂, T> _creator;
+		private readonly Func<QCacheClient, IFileNodeCache, T> _creator;
 
 		private readonly IDictionary<string, T> _instances;
 
@@ -24,7 +24,7 @@ namespace 낒
 		/// </summary>
 		private int _referenceCount;
 
-		internal CacheClientPool(Func<QCacheClient, 낒넂, T> creator)
+		internal CacheClientPool(Func<QCacheClient, IFileNodeCache, T> creator)
 		{
 			_creator = creator;
 			_instances = new Dictionary<string, T>();
