@@ -29,7 +29,7 @@ namespace AlpacaVendor
         public const string USE_SERVER_POSITIONS = "Use server positions";
         public const string SERVER_URL = "Server URL";
 
-        private 낒.AlpacaBroker broker;
+        private Broker.AlpacaBroker broker;
 
         public static VendorMetaData GetVendorMetaData() => new()
         {
@@ -69,7 +69,7 @@ namespace AlpacaVendor
             if (settings.GetValue<string>(new[] { ENVIRONMENT }) == LIVE)
                 broker = new AlpacaLiveVendor(key, feed, adjustment, Environments.Live.AlpacaStreamingApi, useOptions, useCrypto, useServerPositions);
             else
-                broker = new 낒.AlpacaBroker(key, feed, adjustment, Environments.Paper.AlpacaStreamingApi, useOptions, useCrypto, useServerPositions);
+                broker = new Broker.AlpacaBroker(key, feed, adjustment, Environments.Paper.AlpacaStreamingApi, useOptions, useCrypto, useServerPositions);
 
             broker.PushMessageHandler = PushMessage;
             return broker.Connect(connectRequestParameters);

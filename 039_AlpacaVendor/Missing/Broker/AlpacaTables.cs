@@ -2,19 +2,19 @@ using Alpaca.Markets;
 using AlpacaVendor;
 using TradingPlatform.BusinessLayer;
 
-namespace 낒
+namespace AlpacaVendor.Broker
 {
     /// <summary>
     /// The two fixed tables AlpacaBroker reads, absent from the repository and written from their callers:
-    /// 냴낽, the exchanges (GetExchanges lists them, a symbol's exchange id is looked up in it) and 냴냵, the bar
+    /// Exchanges, the exchanges (GetExchanges lists them, a symbol's exchange id is looked up in it) and BarTimeFrames, the bar
     /// periods history offers and the broker's time frame of each.
     /// </summary>
-    internal static class 낒넁
+    internal static class AlpacaTables
     {
-        public static readonly Dictionary<Alpaca.Markets.Exchange, ExchangeInfo> 냴낽 = Enum.GetValues<Alpaca.Markets.Exchange>()
+        public static readonly Dictionary<Alpaca.Markets.Exchange, ExchangeInfo> Exchanges = Enum.GetValues<Alpaca.Markets.Exchange>()
             .ToDictionary(e => e, e => new ExchangeInfo(e, e.ToString().ToUpperInvariant(), e.ToString()));
 
-        public static readonly Dictionary<Period, BarTimeFrame> 냴냵 = new()
+        public static readonly Dictionary<Period, BarTimeFrame> BarTimeFrames = new()
         {
             [Period.MIN1] = new BarTimeFrame(1, BarTimeFrameUnit.Minute),
             [Period.MIN5] = new BarTimeFrame(5, BarTimeFrameUnit.Minute),

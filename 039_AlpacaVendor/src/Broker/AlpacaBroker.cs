@@ -5,9 +5,9 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
 
-namespace 낒
+namespace AlpacaVendor.Broker
 {
-    internal class AlpacaBroker : 낒냪
+    internal class AlpacaBroker : AlpacaBrokerBase
     {
         #region Constants
         private const double EMPTY_VALUE_PRICE_ALPACA = 0.01;
@@ -579,7 +579,7 @@ namespace 낒
         public override IList<MessageExchange> GetExchanges(CancellationToken token)
         {
             //Uses a static, predefined list of exchanges.
-            return 낒넁.냴낽.Values
+            return AlpacaTables.Exchanges.Values
                 .Select(i => new MessageExchange
                 {
                     Id = i.Id.ToString(),
@@ -981,7 +981,7 @@ namespace 낒
                     a.g.냰()
                 },
 
-                AllowedPeriodsHistoryAggregationTime = 낒넁.냴냵.Select(i => i.Key).ToArray(),
+                AllowedPeriodsHistoryAggregationTime = AlpacaTables.BarTimeFrames.Select(i => i.Key).ToArray(),
                 AllowedHistoryTypesHistoryAggregationTime = allowedHistoryTypes.ToArray(),
                 AllowedHistoryTypesHistoryAggregationTick = new[]
                 {
@@ -1125,7 +1125,7 @@ namespace 낒
 
                     // The indexer throws if the period is not in the table; GetHistoryMetadata
                     // advertises only its keys, so the platform should never ask for another.
-                    var timeFrame = 낒넁.냴냵[historyAggregationTime.Period];
+                    var timeFrame = AlpacaTables.BarTimeFrames[historyAggregationTime.Period];
 
                     while (next)
                     {
@@ -1291,8 +1291,8 @@ namespace 낒
                     ? (decimal)parameters.TriggerPrice
                     : null;
 
-            bool? extendedHours = parameters.AdditionalParameters != null ? 낒났.낒(parameters.AdditionalParameters) : null;
-            var clientOrderId = parameters.AdditionalParameters != null ? 낒났.낿(parameters.AdditionalParameters) : null;
+            bool? extendedHours = parameters.AdditionalParameters != null ? OrderSettingsReader.낒(parameters.AdditionalParameters) : null;
+            var clientOrderId = parameters.AdditionalParameters != null ? OrderSettingsReader.낿(parameters.AdditionalParameters) : null;
 
             var orderClass = OrderClass.Simple;
 
@@ -1311,7 +1311,7 @@ namespace 낒
             try
             {
                 var newOrderRequest =
-                    new NewOrderRequest(parameters.Symbol.Name, OrderQuantity.Fractional((decimal)parameters.Quantity), 낒넏.낿(parameters.Side), 낒넏.낿(parameters.OrderTypeId), 낒넏.낿(parameters.TimeInForce))
+                    new NewOrderRequest(parameters.Symbol.Name, OrderQuantity.Fractional((decimal)parameters.Quantity), AlpacaBrokerConversions.낿(parameters.Side), AlpacaBrokerConversions.낿(parameters.OrderTypeId), AlpacaBrokerConversions.낿(parameters.TimeInForce))
                     {
                         LimitPrice = price,
                         StopPrice = stopPrice,
@@ -1405,7 +1405,7 @@ namespace 낒
                     ? (double?)parameters.TriggerPrice
                     : null;
 
-                var comment = parameters.AdditionalParameters != null ? 낒났.낿(parameters.AdditionalParameters) : null;
+                var comment = parameters.AdditionalParameters != null ? OrderSettingsReader.낿(parameters.AdditionalParameters) : null;
 
                 var isCancelled = tradingClient.CancelOrderAsync(Guid.Parse(parameters.OrderId), parameters.CancellationToken)?.Result ?? false;
 
@@ -1922,9 +1922,9 @@ namespace 낒
             var result = new MessageSymbol(asset.AssetId.ToString())
             {
                 Name = asset.Symbol,
-                ExchangeId = 낒넁.냴낽[asset.Exchange].Id.ToString(),
+                ExchangeId = AlpacaTables.Exchanges[asset.Exchange].Id.ToString(),
                 QuotingCurrencyAssetID = asset.Class == AssetClass.Crypto ? this.GetQuoteCurrency(asset.Symbol) : this.messageAssets[a.g.낔()].Id,
-                SymbolType = 낒넏.낿(asset.Class),
+                SymbolType = AlpacaBrokerConversions.낿(asset.Class),
                 Description = !string.IsNullOrEmpty(asset.Name) ? asset.Name : SymbolDefaultDescriptions.GetDefaultDescription(asset.Symbol),
                 HistoryType = HistoryType.Last,
                 DeltaCalculationType = TradingPlatform.BusinessLayer.DeltaCalculationType.Absolute,
@@ -2038,12 +2038,12 @@ namespace 낒
             {
                 AccountId = this.account.AccountId.ToString(),
                 OrderId = order.OrderId.ToString(),
-                Side = 낒넏.낿(order.OrderSide),
-                OrderTypeId = 낒넏.낿(order.OrderType),
+                Side = AlpacaBrokerConversions.낿(order.OrderSide),
+                OrderTypeId = AlpacaBrokerConversions.낿(order.OrderType),
                 Price = order.LimitPrice != null ? (double)order.LimitPrice.Value : 0,
                 TriggerPrice = order.StopPrice != null ? (double)order.StopPrice.Value : 0,
-                Status = 낒넏.낿(order.OrderStatus),
-                TimeInForce = 낒넏.낿(order.TimeInForce),
+                Status = AlpacaBrokerConversions.낿(order.OrderStatus),
+                TimeInForce = AlpacaBrokerConversions.낿(order.TimeInForce),
                 TotalQuantity = order.Quantity != null ? (double)order.Quantity.Value : 0,
                 FilledQuantity = (double)order.FilledQuantity,
                 OriginalStatus = order.OrderStatus.ToString(),
@@ -2162,8 +2162,8 @@ namespace 낒
 
                 Price = (double)tradeUpdate.Price.Value,
                 Quantity = tradeUpdate.TradeQuantity.HasValue ? (double)tradeUpdate.TradeQuantity.Value : 0,
-                Side = 낒넏.낿(tradeUpdate.Order.OrderSide),
-                OrderTypeId = 낒넏.낿(tradeUpdate.Order.OrderType),
+                Side = AlpacaBrokerConversions.낿(tradeUpdate.Order.OrderSide),
+                OrderTypeId = AlpacaBrokerConversions.낿(tradeUpdate.Order.OrderType),
                 SymbolId = tradeUpdate.Order.AssetId.ToString(),
                 OrderId = tradeUpdate.Order.OrderId.ToString(),
                 DateTime = tradeUpdate.Order.UpdatedAtUtc.Value,
@@ -2374,7 +2374,7 @@ namespace 낒
                 AccountId = this.account.AccountId.ToString(),
                 OpenPrice = (double)position.AverageEntryPrice,
                 PositionId = id,
-                Side = 낒넏.낿(position.Side),
+                Side = AlpacaBrokerConversions.낿(position.Side),
                 Quantity = (double)Math.Abs(position.Quantity)
             };
 

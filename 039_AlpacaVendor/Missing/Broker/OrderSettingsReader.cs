@@ -1,13 +1,13 @@
 using AlpacaVendor.Internal;
 using TradingPlatform.BusinessLayer;
 
-namespace 낒
+namespace AlpacaVendor.Broker
 {
     /// <summary>
     /// AlpacaBroker's readers of the order settings under their obfuscated name: the part's SettingItemListExtensions
     /// (낒: the flag setting, 낿: the string setting).
     /// </summary>
-    internal static class 낒났
+    internal static class OrderSettingsReader
     {
         public static bool 낒(IList<SettingItem> settings) => settings.GetFlagSetting();
 

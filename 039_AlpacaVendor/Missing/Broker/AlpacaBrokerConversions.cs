@@ -2,13 +2,13 @@ using Alpaca.Markets;
 using AlpacaVendor;
 using TradingPlatform.BusinessLayer;
 
-namespace 낒
+namespace AlpacaVendor.Broker
 {
     /// <summary>
     /// AlpacaBroker's conversions under their obfuscated name: each 낿 is the part's AlpacaConversions.Convert of the
     /// same argument type.
     /// </summary>
-    internal static class 낒넏
+    internal static class AlpacaBrokerConversions
     {
         public static Side 낿(OrderSide value) => value.Convert();
 
