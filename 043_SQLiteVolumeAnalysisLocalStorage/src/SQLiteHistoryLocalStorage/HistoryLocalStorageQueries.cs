@@ -4,7 +4,7 @@ using System.Data.SQLite;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.History.Storage;
 using TradingPlatform.BusinessLayer.Utils;
-using 너;
+using SQLiteHistoryStorage;
 
 namespace SQLiteHistoryLocalStorage
 {

@@ -1,4 +1,4 @@
-using 너;
+using SQLiteHistoryStorage;
 
 namespace SQLiteHistoryLocalStorage
 {

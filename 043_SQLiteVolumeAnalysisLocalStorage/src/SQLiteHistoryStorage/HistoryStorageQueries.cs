@@ -10,7 +10,7 @@ using TradingPlatform.BusinessLayer.Modules.Utilities.SQLite;
 using TradingPlatform.BusinessLayer.Modules.Utilities.SQLite.Extensions;
 using TradingPlatform.BusinessLayer.Utils;
 
-namespace 너;
+namespace SQLiteHistoryStorage;
 
 #nullable enable
 internal static class HistoryStorageQueries
@@ -1086,17 +1086,17 @@ internal static class HistoryStorageQueries
                 {
                     var symbolId = (string)record[Strings.냆()];
                     Period.TryParse((string)record[Strings.낵()], out Period period);
-                    var storageType = (너낷)(int)(long)record[Strings.넁()];
+                    var storageType = (LegacyStorageType)(int)(long)record[Strings.넁()];
 
                     HistoryAggregation aggregation;
 
                     switch (storageType)
                     {
-                        case 너낷.낒낒냠:
+                        case LegacyStorageType.낒낒냠:
                             aggregation = new HistoryAggregationLevel2();
                             break;
 
-                        case 너낷.낒낒낔:
+                        case LegacyStorageType.낒낒낔:
                             if (period.BasePeriod == BasePeriod.Tick)
                                 aggregation = new HistoryAggregationDomByUpdatesCount(period.PeriodMultiplier);
                             else

@@ -1,4 +1,4 @@
-namespace 너;
+namespace SQLiteHistoryStorage;
 
 /// <summary>
 /// The storage type an old (before version 8) history description row held. Its other values are the HistoryType
@@ -6,7 +6,7 @@ namespace 너;
 /// LocalStoragesContainer.StorageEntryKind (0-7) suggest. Which of the two is 6 and which 7 is not known: they are
 /// numbered in the order Migrate names them.
 /// </summary>
-internal enum 너낷
+internal enum LegacyStorageType
 {
     낒낒냠 = 6,
     낒낒낔 = 7,
