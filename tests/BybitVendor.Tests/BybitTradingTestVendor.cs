@@ -9,12 +9,12 @@ using TradingPlatform.DataLayer.ExternalMarketDataVendor;
 namespace BybitVendor.Tests;
 
 /// <summary>
-/// The vendor's trading implementation (낗냝, to which BybitVendor hands a "local" connection) as the vendor of the
+/// The vendor's trading implementation (BybitTradingVendor, to which BybitVendor hands a "local" connection) as the vendor of the
 /// tests' connections; BybitVendor itself ends the process at its guard. Made as BybitVendor.Connect makes it for a
 /// local connection in the real environment with the default choices (auto interval, classic product), spot and
 /// linear only; the key, the secret and the server's addresses come from the connection's settings.
 /// </summary>
-internal sealed class BybitTradingTestVendor : 낗.낗냝
+internal sealed class BybitTradingTestVendor : 낗.BybitTradingVendor
 {
     public const string Name = "Bybit V5 (trading implementation)";
 

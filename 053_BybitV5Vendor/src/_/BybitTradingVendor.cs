@@ -32,7 +32,7 @@ using SettingItemLabel = TradingPlatform.BusinessLayer.SettingItemLabel;
 
 namespace 낗
 {
-    internal class 낗냝 : BybitV5VendorServiceImpl, ISymbolLookup
+    internal class BybitTradingVendor : BybitV5VendorServiceImpl, ISymbolLookup
     {
         /// <summary>
         /// Client for interacting with the Bybit trading API.
@@ -89,7 +89,7 @@ namespace 낗
         /// </summary>
         internal bool AllowToTradeUSDCFutures => ClientSettings.UseLinear && !apiKeyInformation.IsNormalAccount;
 
-        public 낗냝(BybitTradingClient client, ExternalMarketDataVendor vendor, string configStorageFolder)
+        public BybitTradingVendor(BybitTradingClient client, ExternalMarketDataVendor vendor, string configStorageFolder)
             : base(client, vendor, configStorageFolder)
         {
             tradingClient = client;
