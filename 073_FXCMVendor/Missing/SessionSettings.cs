@@ -4,13 +4,13 @@ namespace 냎
     /// The vendor's session settings under their obfuscated names: the part's own SessionProperties (created from the
     /// logged-in session; properties read by name with a text or number default).
     /// </summary>
-    internal sealed class 냎냰
+    internal sealed class SessionSettings
     {
         private readonly SessionProperties properties;
 
-        private 냎냰(SessionProperties properties) => this.properties = properties;
+        private SessionSettings(SessionProperties properties) => this.properties = properties;
 
-        internal static 냎냰 낿(fxcore2.O2GSession session) => new(SessionProperties.Create(session));
+        internal static SessionSettings 낿(fxcore2.O2GSession session) => new(SessionProperties.Create(session));
 
         internal string 낿(string name, string defaultValue) => properties.GetProperty(name, defaultValue);
 

@@ -4,7 +4,7 @@ namespace FXCMVendor.Tests;
 
 /// <summary>
 /// What FXCMVendor.Connect does after its guard and licence rule that lives outside the guarded class: a ForexConnect
-/// session logs in (to the stand-in's in-process server) and the vendor's settings (냎.냎냰, the part's
+/// session logs in (to the stand-in's in-process server) and the vendor's settings (냎.SessionSettings, the part's
 /// SessionProperties) are read from the login's system properties.
 /// </summary>
 public sealed class SessionSettingsTests
@@ -17,7 +17,7 @@ public sealed class SessionSettingsTests
         using var session = O2GTransport.createSession();
         session.login("demo", "secret", "http://127.0.0.1/", "Demo");
 
-        var settings = 냎.냎냰.낿(session);
+        var settings = 냎.SessionSettings.낿(session);
         Assert.Equal("USD", settings.낿("ASSET_ID", string.Empty));
         Assert.Equal((500, 0, 300), (settings.낿("TICKS_COUNT_1", 300), settings.낿("ASSET_DIGITS", 0), settings.낿("DOWNLOADING_STEP_DAY", 300)));
     }

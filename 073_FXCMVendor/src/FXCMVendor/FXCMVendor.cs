@@ -28,7 +28,7 @@ namespace FXCMVendor
         private const string HOST_ADDRESS = "www.fxcorporate.com";
         private O2GSession session;
         private O2GLoginRules loginRules;
-        private 냎.냎냰 settings;
+        private 냎.SessionSettings settings;
         private Ping ping;
         /// <summary>
         /// Keyed by broker IDs, which are also the platform IDs. Table-update callbacks write to
@@ -169,7 +169,7 @@ namespace FXCMVendor
             {
                 return ConnectionResult.CreateFail(loc._(("Failed to get login rules."), null, "Connect"));
             }
-            settings = 냎.냎냰.낿(session);
+            settings = 냎.SessionSettings.낿(session);
             ping = new Ping();
             return ConnectionResult.CreateSuccess(string.Empty);
         }
