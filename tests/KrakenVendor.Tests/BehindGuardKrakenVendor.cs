@@ -200,7 +200,7 @@ public sealed class BehindGuardKrakenVendor : Vendor
                     }
                     foreach (var update in updates.OrderBy(u => u.Timestamp))
                     {
-                        if (update is 냬.SpreadEntry spread)
+                        if (update is KrakenRestApi.SpreadEntry spread)
                         {
                             var quote = new Quote(pair, (double)spread.Bid, 0, (double)spread.Ask, 0, DateTimeOffset.FromUnixTimeSeconds((long)spread.Timestamp).UtcDateTime);
                             this.aggressorFlagCalculator.CollectBidAsk(quote);
@@ -242,7 +242,7 @@ public sealed class BehindGuardKrakenVendor : Vendor
         }
     }
 
-    private static T GetResult<T>(냬.ApiResponse<T> response, out string error)
+    private static T GetResult<T>(KrakenRestApi.ApiResponse<T> response, out string error)
     {
         error = null;
         if (response.Errors is { Length: > 0 })

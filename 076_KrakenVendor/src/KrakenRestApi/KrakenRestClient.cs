@@ -5,7 +5,7 @@ using System.Net.Http;
 using System.Threading;
 using Newtonsoft.Json;
 
-namespace 냬 {
+namespace KrakenRestApi {
   internal sealed class KrakenRestClient : IDisposable {
     private readonly String baseUrl;
 
@@ -53,14 +53,14 @@ namespace 냬 {
       }
       return this.Get<OrderBookResult>(url, cancellationToken);
     }
-    public ApiResponse<냬냮> GetTrades(String pair, Int64? since, CancellationToken cancellationToken) {
+    public ApiResponse<KrakenTradeResponse> GetTrades(String pair, Int64? since, CancellationToken cancellationToken) {
       String url = a.h.낚() + pair;
       if (since.HasValue) {
         // Since is passed through unchanged, so callers can feed back the LastId of a previous
         // result to page forward from there.
         url = $"{url}{a.h.냸()}{since}";
       }
-      return this.Get<냬냮>(url, cancellationToken);
+      return this.Get<KrakenTradeResponse>(url, cancellationToken);
     }
     public ApiResponse<SpreadResult> GetSpread(String pair, Int64? since, CancellationToken cancellationToken) {
       String url = a.h.낸() + pair;
@@ -219,14 +219,14 @@ namespace 냬 {
   /// The order book reply is not a plain object mapping, so this converter builds the result rather
   /// than default member binding.
   /// </summary>
-  [JsonConverter(typeof(냬냴))]
+  [JsonConverter(typeof(KrakenDepthResponseConverter))]
   internal sealed class OrderBookResult : PairResult<OrderBook> {
   }
   /// <summary>
   /// Fee tiers are read by a custom converter into volume-to-fee pairs; duplicate volume keys would
   /// collide in the dictionary.
   /// </summary>
-  [JsonConverter(typeof(냬냖))]
+  [JsonConverter(typeof(KrakenValuePairListConverter))]
   internal sealed class FeeSchedule : Dictionary<Double, Double> {
   }
   internal sealed class OhlcEntry {
@@ -283,7 +283,7 @@ namespace 냬 {
   /// Candles arrive as arrays rather than named objects, so the converter maps each array position
   /// onto an OhlcEntry.
   /// </summary>
-  [JsonConverter(typeof(냬냄))]
+  [JsonConverter(typeof(KrakenOhlcResponseConverter))]
   internal sealed class OhlcResult : PairResult<OhlcEntry[]> {
   }
   /// <summary>
@@ -326,7 +326,7 @@ namespace 냬 {
     [JsonProperty("result")]
     public T Result { get => result; private set => result = value; }
   }
-  internal sealed class SpreadEntry : 냬냭 {
+  internal sealed class SpreadEntry : ITimestamped {
     /// <summary>
     /// The timestamp is held as Decimal, unlike the Int32 timestamps of candles and book entries.
     /// </summary>
@@ -358,7 +358,7 @@ namespace 냬 {
   /// Spread rows are positional arrays under the pair key, turned into SpreadEntry items by this
   /// converter.
   /// </summary>
-  [JsonConverter(typeof(냬냋))]
+  [JsonConverter(typeof(KrakenSpreadResponseConverter))]
   internal sealed class SpreadResult : PairResult<SpreadEntry[]> {
   }
   internal sealed class TickerInfo {
@@ -487,7 +487,7 @@ namespace 냬 {
   /// The ticker reply is an object keyed by pair, flattened by this converter into a list where
   /// each TickerInfo carries its own AssetPair.
   /// </summary>
-  [JsonConverter(typeof(냬낟))]
+  [JsonConverter(typeof(KrakenTickerListConverter))]
   internal sealed class TickerList : List<TickerInfo> {
   }
 }
