@@ -36,7 +36,7 @@ namespace TradingEmulator.EmulatorApi
 				// Amount measurement reuses the point calculators with a copy of the settings
 				// whose FeeValue is forced to 0, so it always charges 0. The caller's settings
 				// object is left unchanged.
-				// A fee of no measurement (062's default, a new simulation row's) charges nothing, as Amount does (h/sim).
+				// A fee of no measurement (062's default, a new simulation row's) charges nothing, as Amount does.
 				case FeeMeasurement.None:
 				case FeeMeasurement.Amount:
 					switch (settings.AccrualType)
