@@ -2,7 +2,7 @@
 // fields, GetVendorMetaData, Connect and Disconnect. The setting names are this build's own (the part's are in a
 // missing Language table). "Server URL" points the REST client and the two streams at another server; empty, the
 // brokerage's own hosts (sandbox or live by the "Connection" choice). Live connections open the market stream (read by
-// ElraZo.FinancialReportsAndStreams's 낒) and the account stream (read by ElraZo.FinancialReportsAndStreams's 낿, subscribed to order events); both report errors to 낿.
+// ElraZo.FinancialReportsAndStreams's OnMarketStreamMessage) and the account stream (read by its OnAccountStreamMessage, subscribed to order events); both report errors to OnStreamError.
 using System.Collections.Concurrent;
 using System.Net.Http;
 using System.Net.Http.Headers;
@@ -34,51 +34,51 @@ namespace ElraZo
         internal const string ACCOUNT_EVENTS_PATH = "v1/accounts/events";
 
         /// <summary>The REST client; its BaseAddress is the server's root.</summary>
-        private HttpClient 냊낮;
+        private HttpClient restClient;
 
         /// <summary>The name ElraZo.Reports and ElraZo.AsyncVendorApi give the REST client.</summary>
-        private HttpClient _httpClient => 냊낮;
+        private HttpClient _httpClient => restClient;
 
         private bool _isSandbox;
 
         /// <summary>The market streaming session (renewed by UpdateStreamingSubscriptions after five minutes).</summary>
-        private CreateStreamingSessionResponse 냊낞;
+        private CreateStreamingSessionResponse streamingSession;
 
         /// <summary>An option symbol: root, expiration (yyMMdd), C/P and the strike in thousandths.</summary>
-        private static readonly Regex 냊냅 = new(@"^(?<underlier>[A-Z.]{1,6})(?<expiration>\d{6})(?<type>[CP])(?<strike>\d{8})$", RegexOptions.Compiled);
+        private static readonly Regex optionSymbolPattern = new(@"^(?<underlier>[A-Z.]{1,6})(?<expiration>\d{6})(?<type>[CP])(?<strike>\d{8})$", RegexOptions.Compiled);
 
         /// <summary>Real-time quotes (a live account) rather than delayed ones (the sandbox).</summary>
-        private bool 냛낭;
+        private bool realTimeQuotes;
 
         /// <summary>The session filter of time-and-sales requests, which also chooses how far back intraday data goes.</summary>
-        private string 냛넌;
+        private string timeSalesSessionFilter;
 
         /// <summary>The exchange's time zone (time-and-sales requests are in exchange time).</summary>
-        private readonly TimeZoneInfo 냛낷 = TimeZoneInfo.FindSystemTimeZoneById("America/New_York");
+        private readonly TimeZoneInfo exchangeTimeZone = TimeZoneInfo.FindSystemTimeZoneById("America/New_York");
 
         /// <summary>Ids of the option symbols the vendor has described.</summary>
-        private readonly HashSet<string> 냛납 = new();
+        private readonly HashSet<string> describedOptionIds = new();
 
         /// <summary>The latest quote per symbol.</summary>
-        private readonly ConcurrentDictionary<string, Quote> 냛냂 = new();
+        private readonly ConcurrentDictionary<string, Quote> latestQuotes = new();
 
         /// <summary>The account numbers of the profile.</summary>
-        private readonly HashSet<string> 냛냶 = new();
+        private readonly HashSet<string> accountNumbers = new();
 
         /// <summary>Open positions by id and by symbol.</summary>
-        private readonly ConcurrentDictionary<int, Position> 냛낤 = new();
-        private readonly ConcurrentDictionary<string, Position> 냛냭 = new();
+        private readonly ConcurrentDictionary<int, Position> positionsById = new();
+        private readonly ConcurrentDictionary<string, Position> positionsBySymbol = new();
 
-        /// <summary>Subscriptions: quotes, depth, trades (all under the lock of 냛냎).</summary>
-        private readonly HashSet<string> 냛냎 = new();
-        private readonly HashSet<string> 냛낣 = new();
-        private readonly HashSet<string> 냛낰 = new();
+        /// <summary>Subscriptions: quotes, depth, trades (all under the lock of quoteSubscriptions).</summary>
+        private readonly HashSet<string> quoteSubscriptions = new();
+        private readonly HashSet<string> depthSubscriptions = new();
+        private readonly HashSet<string> tradeSubscriptions = new();
 
         /// <summary>Set when the subscriptions change.</summary>
-        private readonly ManualResetEventSlim 냛냯 = new(false);
+        private readonly ManualResetEventSlim subscriptionsChanged = new(false);
 
         /// <summary>The market stream socket (live connections).</summary>
-        private WebSocket4Net.WebSocket 냛낿;
+        private WebSocket4Net.WebSocket marketSocket;
 
         /// <summary>The account events socket (live connections).</summary>
         private WebSocket4Net.WebSocket accountSocket;
@@ -118,18 +118,18 @@ namespace ElraZo
             var token = settings.GetValueOrDefault<PasswordHolder>(null, API_TOKEN)?.Password ?? string.Empty;
             var serverUrl = settings.GetValueOrDefault(string.Empty, SERVER_URL);
 
-            냊낮 = new HttpClient { BaseAddress = new Uri(string.IsNullOrEmpty(serverUrl) ? (_isSandbox ? SANDBOX_HOST : LIVE_HOST) : serverUrl) };
-            냊낮.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
-            냊낮.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+            restClient = new HttpClient { BaseAddress = new Uri(string.IsNullOrEmpty(serverUrl) ? (_isSandbox ? SANDBOX_HOST : LIVE_HOST) : serverUrl) };
+            restClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
+            restClient.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
 
             // The sandbox's quotes are delayed and its intraday history shorter.
-            냛낭 = !_isSandbox;
-            냛넌 = _isSandbox ? a.r.낷() : a.r.넂();
+            realTimeQuotes = !_isSandbox;
+            timeSalesSessionFilter = _isSandbox ? a.r.낷() : a.r.넂();
 
             try
             {
                 // The token is checked by reading the user's profile.
-                RestClient.GetProfile(냊낮, connectRequestParameters.CancellationToken);
+                RestClient.GetProfile(restClient, connectRequestParameters.CancellationToken);
             }
             catch (Exception e)
             {
@@ -148,20 +148,20 @@ namespace ElraZo
                 // the subscribed symbols on it.
                 try
                 {
-                    냊낞 = RestClient.CreateStreamingSession(냊낮, connectRequestParameters.CancellationToken);
+                    streamingSession = RestClient.CreateStreamingSession(restClient, connectRequestParameters.CancellationToken);
                     Uri StreamUri(string path) => string.IsNullOrEmpty(serverUrl)
                         ? new Uri(new Uri(LIVE_STREAM_HOST), path)
                         : new Uri(new UriBuilder(serverUrl) { Scheme = serverUrl.StartsWith("https") ? "wss" : "ws", Path = path }.Uri.ToString());
-                    냛낿 = new WebSocket4Net.WebSocket(StreamUri(MARKET_EVENTS_PATH).ToString());
-                    냛낿.Error += 낿;
-                    냛낿.MessageReceived += 낒;
-                    냛낿.Opened += (_, _) => 냛냯.Set();
-                    냛낿.Open();
+                    marketSocket = new WebSocket4Net.WebSocket(StreamUri(MARKET_EVENTS_PATH).ToString());
+                    marketSocket.Error += OnStreamError;
+                    marketSocket.MessageReceived += OnMarketStreamMessage;
+                    marketSocket.Opened += (_, _) => subscriptionsChanged.Set();
+                    marketSocket.Open();
 
-                    var accountSession = 냊낮.CreateAccountStreamingSession(connectRequestParameters.CancellationToken);
+                    var accountSession = restClient.CreateAccountStreamingSession(connectRequestParameters.CancellationToken);
                     var socket = accountSocket = new WebSocket4Net.WebSocket(StreamUri(ACCOUNT_EVENTS_PATH).ToString());
-                    socket.Error += 낿;
-                    socket.MessageReceived += 낿;
+                    socket.Error += OnStreamError;
+                    socket.MessageReceived += OnAccountStreamMessage;
                     socket.Opened += (_, _) => socket.Send(JsonSerializer.Serialize(new WebSocketRequestAccountUpdates
                     {
                         SessionId = accountSession.Stream.SessionId,
@@ -189,12 +189,12 @@ namespace ElraZo
         {
             cancellation?.Cancel();
             cancellation = null;
-            try { 냛낿?.Close(); } catch { }
-            냛낿 = null;
+            try { marketSocket?.Close(); } catch { }
+            marketSocket = null;
             try { accountSocket?.Close(); } catch { }
             accountSocket = null;
-            냊낮?.Dispose();
-            냊낮 = null;
+            restClient?.Dispose();
+            restClient = null;
             base.Disconnect();
         }
     }

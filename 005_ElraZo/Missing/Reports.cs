@@ -55,7 +55,7 @@ namespace ElraZo
     public sealed partial class ElraZo
     {
         /// <summary>The name ElraZo.Reports gives the profile's account numbers.</summary>
-        private HashSet<string> _accountsIds => 냛냶;
+        private HashSet<string> _accountsIds => accountNumbers;
 
         /// <summary>A report of the request's symbol: no columns without one; else the columns and the rows read.</summary>
         private static Report SymbolReport(ReportRequestParameters x, Func<Symbol, IEnumerable<object[]>> rows, params (string Name, ComparingType Type)[] columns)
@@ -111,9 +111,9 @@ namespace ElraZo
 
         /// <summary>Time and sales of the symbol at the period's interval, back as far as the mode allows one-minute data.</summary>
         private Report TimeSalesReport(ReportRequestParameters x, Period period) => SymbolReport(x,
-            s => RestClient.GetTimeSales(냊낮, s.Id, GetPeriod(period),
-                    TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow - GetPeriod(Period.MIN1, 냛넌), 냛낷),
-                    TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, 냛낷), 냛넌, x.CancellationToken)?.Series?.Data?
+            s => RestClient.GetTimeSales(restClient, s.Id, GetPeriod(period),
+                    TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow - GetPeriod(Period.MIN1, timeSalesSessionFilter), exchangeTimeZone),
+                    TimeZoneInfo.ConvertTimeFromUtc(DateTime.UtcNow, exchangeTimeZone), timeSalesSessionFilter, x.CancellationToken)?.Series?.Data?
                 .Select(d => new object[] { DateTimeOffset.FromUnixTimeMilliseconds(d.TimeStamp).UtcDateTime, period == Period.TICK1 ? d.Price : d.Close, d.Volume }),
             (Resources.Time, ComparingType.DateTime), (Resources.Price, ComparingType.Double), ("Volume", ComparingType.Double));
 

@@ -74,7 +74,7 @@ public sealed partial class ElraZo : Vendor
 
 		try
 		{
-			var _financialRootObjects = 낤.낤냟.낰( 냊낮, [ _symbol.Id ], x.CancellationToken );
+			var _financialRootObjects = 낤.낤냟.낰( restClient, [ _symbol.Id ], x.CancellationToken );
 
 			// An empty result or a null first element both end with the header-only report; only
 			// the first root object is read.
@@ -206,7 +206,7 @@ public sealed partial class ElraZo : Vendor
 
 		try
 		{
-			var _financialRootObjects = 낤.낤냟.낰( 냊낮, [ _symbol.Id ], x.CancellationToken );
+			var _financialRootObjects = 낤.낤냟.낰( restClient, [ _symbol.Id ], x.CancellationToken );
 
 			if ( !_financialRootObjects.Any() || 
 			    _financialRootObjects.FirstOrDefault() is not { } _financialRootObject )
@@ -265,7 +265,7 @@ public sealed partial class ElraZo : Vendor
 	/// <summary>
 	/// Socket errors are only logged; nothing reconnects or changes state here.
 	/// </summary>
-	private void 낿( object? x, SuperSocket.ClientEngine.ErrorEventArgs y )
+	private void OnStreamError( object? x, SuperSocket.ClientEngine.ErrorEventArgs y )
 	{
 		Core.Instance.Loggers.Log( a.r.냎낻() + y.Exception.Message, LoggingLevel.Error );
 	}
@@ -274,7 +274,7 @@ public sealed partial class ElraZo : Vendor
 	/// Handles account-stream messages. Null or empty frames are ignored, and every exception is
 	/// logged so a bad message never escapes to the socket's event loop.
 	/// </summary>
-	private void 낿( object? x, WebSocket4Net.MessageReceivedEventArgs y )
+	private void OnAccountStreamMessage( object? x, WebSocket4Net.MessageReceivedEventArgs y )
 	{
 		if ( string.IsNullOrEmpty( y.Message ) )
 		{
@@ -305,13 +305,13 @@ public sealed partial class ElraZo : Vendor
 					// The streamed event is used only as a trigger; the full order is re-fetched
 					// over REST. The null-forgiving FirstOrDefault throws if none is returned,
 					// which the outer catch logs.
-					var _norbefenOrder = 낤.낤냟.낿( 냊낮, _order.Account, _order.Id.ToString(), CancellationToken.None ).Order.FirstOrDefault()!;
+					var _norbefenOrder = 낤.낤냟.낿( restClient, _order.Account, _order.Id.ToString(), CancellationToken.None ).Order.FirstOrDefault()!;
 
 					// The status from the stream overrides the fetched one, since it is the event
 					// being reported.
 					_norbefenOrder.Status = _order.Status;
 
-					var _messageOpenOrder = 낿( _norbefenOrder, _order.Account );
+					var _messageOpenOrder = BrokerageOrderToTPOpenOrder( _norbefenOrder, _order.Account );
 
 					switch ( _messageOpenOrder.Status )
 					{
@@ -324,24 +324,24 @@ public sealed partial class ElraZo : Vendor
 								// After a fill the position list is reloaded and both caches are
 								// reconciled to it: every returned position is re-pushed and
 								// stored by id and by symbol.
-								if ( 낤.낤냟.낒( 냊낮, _order.Account, CancellationToken.None ).Positions is
+								if ( 낤.낤냟.낒( restClient, _order.Account, CancellationToken.None ).Positions is
 									{ Position: { } _norbefenPositions } )
 								{
 									// These start as all cached keys; whatever is not seen in the
 									// fresh list has closed and is removed afterwards.
-									var _removals = new HashSet< int >( 냛낤.Keys );
+									var _removals = new HashSet< int >( positionsById.Keys );
 
-									var _symbols = new HashSet< string >( 냛냭.Keys );
+									var _symbols = new HashSet< string >( positionsBySymbol.Keys );
 
 									foreach ( var _norbefenPosition in _norbefenPositions )
 									{
-										var _messageOpenPosition = 낿( _norbefenPosition, _order.Account );
+										var _messageOpenPosition = BrokeragePositionToTPOpenPosition( _norbefenPosition, _order.Account );
 
 										PushMessage( _messageOpenPosition );
 
-										냛낤[ _norbefenPosition.Id ] = _norbefenPosition;
+										positionsById[ _norbefenPosition.Id ] = _norbefenPosition;
 
-										냛냭[ _norbefenPosition.Symbol ] = _norbefenPosition;
+										positionsBySymbol[ _norbefenPosition.Symbol ] = _norbefenPosition;
 
 										_removals.Remove( _norbefenPosition.Id );
 
@@ -352,14 +352,14 @@ public sealed partial class ElraZo : Vendor
 									{
 										PushMessage( new MessageClosePosition { PositionId = _id.ToString() } );
 
-										냛낤.TryRemove( _id, out _ );
+										positionsById.TryRemove( _id, out _ );
 									}
 
 									// Symbol entries are dropped silently; close messages are sent
 									// once per id above, so none are duplicated.
 									foreach ( var _symbol in _symbols )
 									{
-										냛냭.TryRemove( _symbol, out _ );
+										positionsBySymbol.TryRemove( _symbol, out _ );
 									}
 
 									break;
@@ -367,11 +367,11 @@ public sealed partial class ElraZo : Vendor
 
 								// When the reload returns no position list, only the position
 								// cached under the filled order's symbol is closed.
-								if ( 냛냭.TryRemove( _messageOpenOrder.SymbolId, out var _position ) )
+								if ( positionsBySymbol.TryRemove( _messageOpenOrder.SymbolId, out var _position ) )
 								{
 									PushMessage( new MessageClosePosition { PositionId = _position.Id.ToString() } );
 
-									냛낤.TryRemove( _position.Id, out _ );
+									positionsById.TryRemove( _position.Id, out _ );
 								}
 
 								break;
@@ -416,7 +416,7 @@ public sealed partial class ElraZo : Vendor
 	/// Handles market-stream messages. Every quote updates the cache, but pushes happen only for
 	/// symbols in the matching subscription set.
 	/// </summary>
-	private void 낒( object? x, WebSocket4Net.MessageReceivedEventArgs y )
+	private void OnMarketStreamMessage( object? x, WebSocket4Net.MessageReceivedEventArgs y )
 	{
 		if ( string.IsNullOrEmpty( y.Message ) )
 		{
@@ -438,14 +438,14 @@ public sealed partial class ElraZo : Vendor
 					// epoch.
 					var _quoteOutput = new Quote( _quote.Symbol, _quote.Bid, _quote.BidSize, _quote.Ask, _quote.AskSize, DateTimeOffset.FromUnixTimeMilliseconds( Math.Max( _quote.AskDate, _quote.BidDate ) ).UtcDateTime );
 
-					냛냂[ _quoteOutput.SymbolId ] = _quoteOutput;
+					latestQuotes[ _quoteOutput.SymbolId ] = _quoteOutput;
 					
-					if ( 냛냎.Contains( _quote.Symbol ) )
+					if ( quoteSubscriptions.Contains( _quote.Symbol ) )
 					{
 						PushMessage( _quoteOutput );
 					}
 
-					if ( 냛낣.Contains( _quote.Symbol ) )
+					if ( depthSubscriptions.Contains( _quote.Symbol ) )
 					{
 						// The book is synthesized from the top of book: one ask and one bid level,
 						// each carrying its own side's timestamp. The DOM time itself is the local
@@ -469,7 +469,7 @@ public sealed partial class ElraZo : Vendor
 				{
 					// Any of the three subscription kinds gets the day bar, stamped with the local
 					// time since the summary has no timestamp.
-					if ( 냛냎.Contains( _summary.Symbol ) || 냛낣.Contains( _summary.Symbol ) || 냛낰.Contains( _summary.Symbol ) )
+					if ( quoteSubscriptions.Contains( _summary.Symbol ) || depthSubscriptions.Contains( _summary.Symbol ) || tradeSubscriptions.Contains( _summary.Symbol ) )
 					{
 						PushMessage( new DayBar( _summary.Symbol, Core.Instance.TimeUtils.DateTimeUtcNow )
 						{
@@ -487,7 +487,7 @@ public sealed partial class ElraZo : Vendor
 
 				case global::ElraZo.WebSocketApi.Market.MessageMarketEventTimeSale _timeSale:
 				{
-					if ( 냛낰.Contains( _timeSale.Symbol ) )
+					if ( tradeSubscriptions.Contains( _timeSale.Symbol ) )
 					{
 						// The aggressor side is inferred from where the last price sits relative
 						// to the bid and ask carried on the same event.

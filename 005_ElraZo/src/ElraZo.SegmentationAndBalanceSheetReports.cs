@@ -39,7 +39,7 @@ public sealed partial class ElraZo : Vendor
         {
             // Only one symbol id is requested, so only the first entry is used. An empty or null
             // first entry ends the report without rows.
-            var financials = FundamentalsRequests.GetFinancialInformation(냊낮, new[] { symbol.Id }, x.CancellationToken);
+            var financials = FundamentalsRequests.GetFinancialInformation(restClient, new[] { symbol.Id }, x.CancellationToken);
             if (!financials.Any())
                 return report;
             var financial = financials.FirstOrDefault();
@@ -155,7 +155,7 @@ public sealed partial class ElraZo : Vendor
             return report;
         try
         {
-            var financials = FundamentalsRequests.GetFinancialInformation(냊낮, new[] { symbol.Id }, x.CancellationToken);
+            var financials = FundamentalsRequests.GetFinancialInformation(restClient, new[] { symbol.Id }, x.CancellationToken);
             if (!financials.Any())
                 return report;
             var financial = financials.FirstOrDefault();

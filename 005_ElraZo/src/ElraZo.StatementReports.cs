@@ -105,7 +105,7 @@ namespace ElraZo
             {
                 // The service is asked for this one symbol only. The same token is passed on, so
                 // cancelling during the call is handled by the request itself.
-                FundamentalReportRootObject<FinancialInformationTable>[] source = 낤.낤냟.낰(this.냊낮, new string[1]
+                FundamentalReportRootObject<FinancialInformationTable>[] source = 낤.낤냟.낰(this.restClient, new string[1]
                 {
           symbol.Id
                 }, x.CancellationToken);
@@ -282,7 +282,7 @@ namespace ElraZo
             try
             {
                 // A single symbol id is requested, so at most the first result set is used.
-                FundamentalReportRootObject<FinancialInformationTable>[] source = 낤.낤냟.낰(this.냊낮, new string[1]
+                FundamentalReportRootObject<FinancialInformationTable>[] source = 낤.낤냟.낰(this.restClient, new string[1]
                 {
           symbol.Id
                 }, x.CancellationToken);
@@ -406,7 +406,7 @@ namespace ElraZo
             {
                 // Same request as the statement reports. The valuation data arrives in the same
                 // result set as the statements.
-                FundamentalReportRootObject<FinancialInformationTable>[] source = 낤.낤냟.낰(this.냊낮, new string[1]
+                FundamentalReportRootObject<FinancialInformationTable>[] source = 낤.낤냟.낰(this.restClient, new string[1]
                 {
           symbol.Id
                 }, x.CancellationToken);

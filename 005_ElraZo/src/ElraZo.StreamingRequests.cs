@@ -177,12 +177,12 @@
                   DateTime v = DateTime.Parse(x.Date);
                   SessionsSet result = new SessionsSet();
                   result.CertainDates = new DateTime[1] { v };
-                  // Times are exchange-local in Owner.냛낷 and become UTC; only TimeOfDay is kept.
+                  // Times are exchange-local in Owner.exchangeTimeZone and become UTC; only TimeOfDay is kept.
                   // For example, 09:30 at UTC-5 becomes 14:30. The date is dropped, so a UTC time
                   // past midnight wraps: 20:00 at UTC-5 gives 01:00.
                   result.Sessions = x.Status == a.r.낰냬() ? new Session[0] : new Session[3]
                   {
-                      new Session(a.r.낰낷(), TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Premarket.Start), Owner.냛낷).TimeOfDay, TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Premarket.End), Owner.냛낷).TimeOfDay, SessionType.PreMarket, false), new Session(a.r.낰낰(), TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Open.Start), Owner.냛낷).TimeOfDay, TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Open.End), Owner.냛낷).TimeOfDay, SessionType.Default, false), new Session(a.r.낰냂(), TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.PostMarket.Start), Owner.냛낷).TimeOfDay, TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.PostMarket.End), Owner.냛낷).TimeOfDay, SessionType.PostMarket, false)
+                      new Session(a.r.낰낷(), TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Premarket.Start), Owner.exchangeTimeZone).TimeOfDay, TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Premarket.End), Owner.exchangeTimeZone).TimeOfDay, SessionType.PreMarket, false), new Session(a.r.낰낰(), TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Open.Start), Owner.exchangeTimeZone).TimeOfDay, TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.Open.End), Owner.exchangeTimeZone).TimeOfDay, SessionType.Default, false), new Session(a.r.낰냂(), TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.PostMarket.Start), Owner.exchangeTimeZone).TimeOfDay, TimeZoneInfo.ConvertTimeToUtc(v + TimeSpan.Parse(x.PostMarket.End), Owner.exchangeTimeZone).TimeOfDay, SessionType.PostMarket, false)
                   };
                   return result;
               }
@@ -202,7 +202,7 @@
               {
                   // The month is passed before the year, and the shared cancellation token applies
                   // to every monthly request.
-                  return 낤냟.낿(Parent.Owner.냊낮, x, Year, Parent.Token).Calendar;
+                  return 낤냟.낿(Parent.Owner.restClient, x, Year, Parent.Token).Calendar;
               }
           }
 

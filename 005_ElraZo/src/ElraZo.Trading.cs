@@ -31,12 +31,12 @@ public sealed partial class ElraZo : Vendor
 
         // Positions from all accounts are merged into one list. A cancellation between accounts
         // returns only what was gathered so far.
-        foreach (string accountId in 냛냶)
+        foreach (string accountId in accountNumbers)
         {
             if (token.IsCancellationRequested)
                 return result;
 
-            Positions positionsRootObject = 냊낮.GetPositions(accountId, token).Positions;
+            Positions positionsRootObject = restClient.GetPositions(accountId, token).Positions;
             if (positionsRootObject?.Position is not null)
             {
                 foreach (Position position in positionsRootObject.Position)
@@ -45,10 +45,10 @@ public sealed partial class ElraZo : Vendor
                     result.Add(BrokeragePositionToTPOpenPosition(position, accountId));
                     // These caches are overwritten on each call. Entries for positions that have
                     // since closed are not removed here.
-                    냛낤[position.Id] = position;
+                    positionsById[position.Id] = position;
                     // The symbol-keyed cache holds one position per symbol. When several accounts
                     // hold the same symbol, the last account read wins.
-                    냛냭[position.Symbol] = position;
+                    positionsBySymbol[position.Symbol] = position;
                 }
             }
         }
@@ -68,12 +68,12 @@ public sealed partial class ElraZo : Vendor
     {
         List<MessageOpenOrder> result = new();
 
-        foreach (string accountId in 냛냶)
+        foreach (string accountId in accountNumbers)
         {
             if (token.IsCancellationRequested)
                 return result;
 
-            var ordersRootObject = 냊낮.GetOrders(accountId, token);
+            var ordersRootObject = restClient.GetOrders(accountId, token);
             // Orders that failed conversion (null) are dropped. Filled, cancelled and refused
             // orders are also removed, so only working orders are returned.
             if (ordersRootObject?.Orders?.Order is not null)
@@ -96,9 +96,9 @@ public sealed partial class ElraZo : Vendor
     /// <param name="parameters">Required data for placing the order.</param>
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
     {
-        // Symbols listed in 냛납 are sent with the option class and all others with the equity
+        // Symbols listed in describedOptionIds are sent with the option class and all others with the equity
         // class. The class then selects which set of side names is used below.
-        string brokerSymbol = 냛납.Contains(parameters.SymbolId)
+        string brokerSymbol = describedOptionIds.Contains(parameters.SymbolId)
             ? Constants.OptionClass
             : Constants.EquityClass;
 
@@ -108,7 +108,7 @@ public sealed partial class ElraZo : Vendor
         // account. With no position, or an order on the same side as the position (positive
         // quantity with Buy, negative with Sell), the order opens or adds. Otherwise it closes.
         // The position is read from the broker for this account before each order.
-        Position openPosition = 냊낮.GetPositions(parameters.Account.Id, parameters.CancellationToken)?.Positions?.Position?
+        Position openPosition = restClient.GetPositions(parameters.Account.Id, parameters.CancellationToken)?.Positions?.Position?
             .FirstOrDefault(p => p.Symbol == parameters.SymbolId);
         if (openPosition is null ||
             (openPosition.Quantity > 0 && parameters.Side == Side.Buy) ||
@@ -163,7 +163,7 @@ public sealed partial class ElraZo : Vendor
         // the order with the comment.
         if (parameters.Symbol.SymbolType == SymbolType.Options)
         {
-            placedOrder = 냊낮.PlaceOrder(
+            placedOrder = restClient.PlaceOrder(
                 parameters.Account.Id,
                 brokerSymbol,
                 parameters.Symbol.UnderlierId,
@@ -181,7 +181,7 @@ public sealed partial class ElraZo : Vendor
         }
         else
         {
-            placedOrder = 냊낮.PlaceOrder(
+            placedOrder = restClient.PlaceOrder(
                 parameters.Account.Id,
                 brokerSymbol,
                 parameters.SymbolId,
@@ -223,7 +223,7 @@ public sealed partial class ElraZo : Vendor
     /// <param name="parameters">Required data for modifying the order.</param>
     public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
     {
-        var modifiedOrder = 냊낮.ModifyOrder(
+        var modifiedOrder = restClient.ModifyOrder(
             parameters.Account.Id,
             parameters.OrderId,
             ToBrokerageOrderType(parameters.OrderTypeId),
@@ -255,7 +255,7 @@ public sealed partial class ElraZo : Vendor
     /// <param name="parameters">Required data for canceling the order.</param>
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
     {
-        var canceledOrder = 냊낮.CancelOrder(parameters.Order.Account.Id, parameters.OrderId, parameters.CancellationToken);
+        var canceledOrder = restClient.CancelOrder(parameters.Order.Account.Id, parameters.OrderId, parameters.CancellationToken);
 
         string errorMessage = canceledOrder.Errors?.Error?.FirstOrDefault();
         if (!string.IsNullOrEmpty(errorMessage))
@@ -314,7 +314,7 @@ public sealed partial class ElraZo : Vendor
         // The platform's close price is used when one is given. Only when it is NaN is a cached
         // quote used instead: Bid for long positions and Ask for short ones. If no quote is
         // cached, closePrice stays NaN and so does the result.
-        if (double.IsNaN(closePrice) && 냛냂.TryGetValue(parameters.Symbol.Id, out Quote quote))
+        if (double.IsNaN(closePrice) && latestQuotes.TryGetValue(parameters.Symbol.Id, out Quote quote))
             closePrice = parameters.Side == Side.Buy
                 ? quote.Bid
                 : quote.Ask;
@@ -463,7 +463,7 @@ public sealed partial class ElraZo : Vendor
     public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
     {
         List<MessageTrade> trades = new List<MessageTrade>();
-        foreach (string connectedAccount in 냛냶)
+        foreach (string connectedAccount in accountNumbers)
         {
             if (parameters.CancellationToken.IsCancellationRequested)
                 return trades;
@@ -479,7 +479,7 @@ public sealed partial class ElraZo : Vendor
 
                 try
                 {
-                    var ordersRootObject = 냊낮.GetHistory(connectedAccount, Constants.Trade,
+                    var ordersRootObject = restClient.GetHistory(connectedAccount, Constants.Trade,
                         parameters.From,
                         parameters.To,
                         100,

@@ -119,7 +119,7 @@ namespace ElraZo
 				// Only the single requested symbol is sent, so only the first returned entry is
 				// used; any further entries are ignored.
 				var fundamentalsReports =
-					global::낤.낤냟.냶(냊낮, new[] {symbol.Id}, parameters.CancellationToken);
+					global::낤.낤냟.냶(restClient, new[] {symbol.Id}, parameters.CancellationToken);
 				// Any() enumerates the sequence, and FirstOrDefault enumerates it again, so a
 				// lazily produced sequence would be walked twice.
 				if (!fundamentalsReports.Any())
@@ -179,7 +179,7 @@ namespace ElraZo
 			try
 			{
 				var fundamentalsReports =
-					global::낤.낤냟.냶(냊낮, new[] { symbol.Id }, parameters.CancellationToken);
+					global::낤.낤냟.냶(restClient, new[] { symbol.Id }, parameters.CancellationToken);
 				if (!fundamentalsReports.Any())
 					return report;
 
@@ -236,7 +236,7 @@ namespace ElraZo
 				// Same request as the stock splits report; both read different tables from the
 				// same corporate-action results.
 				var fundamentalsReports =
-					global::낤.낤냟.냎(냊낮, new[] { symbol.Id }, parameters.CancellationToken);
+					global::낤.낤냟.냎(restClient, new[] { symbol.Id }, parameters.CancellationToken);
 				if (!fundamentalsReports.Any())
 					return report;
 
@@ -287,7 +287,7 @@ namespace ElraZo
 			try
 			{
 				var fundamentalsReports =
-					global::낤.낤냟.냎(냊낮, new[] { symbol.Id }, parameters.CancellationToken);
+					global::낤.낤냟.냎(restClient, new[] { symbol.Id }, parameters.CancellationToken);
 				if (!fundamentalsReports.Any())
 					return report;
 

@@ -33,13 +33,13 @@ public sealed partial class ElraZo : Vendor
         // found.
         var security =
             RestClient.SearchSymbols(
-                 냊낮,
+                 restClient,
                 requestParameters.SymbolId,
                 a.r.냤(),
                 a.r.낝(),
                 CancellationToken.None)?.Securities?.Security?.FirstOrDefault(x => x.Symbol == requestParameters.SymbolId)
             ?? RestClient.SearchSymbols(
-                 냊낮,
+                 restClient,
                 requestParameters.SymbolId,
                 a.r.냤(),
                 a.r.낹(),
@@ -62,17 +62,17 @@ public sealed partial class ElraZo : Vendor
         messageSymbol.AvailableOptions = AvailableDerivatives.Options;
         messageSymbol.HistoryType = HistoryType.Last;
         messageSymbol.DeltaCalculationType = DeltaCalculationType.TickDirection;
-        // Quotes are treated as real time only when 냛낭 is set; otherwise a 15-minute delay is
+        // Quotes are treated as real time only when realTimeQuotes is set; otherwise a 15-minute delay is
         // reported.
-        messageSymbol.QuoteDelay = 냛낭 ? TimeSpan.Zero : TimeSpan.FromMinutes(15);
+        messageSymbol.QuoteDelay = realTimeQuotes ? TimeSpan.Zero : TimeSpan.FromMinutes(15);
 
         if (messageSymbol.SymbolType == SymbolType.Options)
         {
             // The id is recorded as an option before the pattern check, so it stays recorded even
             // when parsing fails and null is returned.
-            냛납.Add(messageSymbol.Id);
+            describedOptionIds.Add(messageSymbol.Id);
 
-            var match = 냊냅.Match(messageSymbol.Id);
+            var match = optionSymbolPattern.Match(messageSymbol.Id);
             if (!match.Success)
             {
                 return null;
@@ -112,7 +112,7 @@ public sealed partial class ElraZo : Vendor
     {
         var response =
             RestClient.GetExpirations(
-                 냊낮,
+                 restClient,
                 requestParameters.UnderlierId);
 
         return
@@ -134,7 +134,7 @@ public sealed partial class ElraZo : Vendor
     {
         var response =
             RestClient.GetOptionChains(
-                 냊낮,
+                 restClient,
                 requestParameters.UnderlierId,
                 requestParameters.ExpirationDate);
 
@@ -197,7 +197,7 @@ public sealed partial class ElraZo : Vendor
             new HistoryMetadata()
             {
                 AllowedAggregations =
-                    냛낭 && 냛넌 == a.r.넂() ?
+                    realTimeQuotes && timeSalesSessionFilter == a.r.넂() ?
                         [a.r.널(), a.r.냏()] :
                         [a.r.냏()],
                 AllowedPeriodsHistoryAggregationTime =
@@ -225,7 +225,7 @@ public sealed partial class ElraZo : Vendor
         {
             case HistoryAggregationTick:
             {
-                var maxPeriod = GetPeriod(Period.TICK1, 냛넌);
+                var maxPeriod = GetPeriod(Period.TICK1, timeSalesSessionFilter);
 
                 var fromTimeDt = requestParameters.FromTime;
                 // The request start is clamped to the deepest window the mode allows. When the
@@ -242,12 +242,12 @@ public sealed partial class ElraZo : Vendor
 
                 var response =
                     RestClient.GetTimeSales(
-                         냊낮,
+                         restClient,
                         requestParameters.SymbolId,
                         GetPeriod(Period.TICK1),
-                        TimeZoneInfo.ConvertTimeFromUtc(fromTimeDt, 냛낷),
-                        TimeZoneInfo.ConvertTimeFromUtc(requestParameters.ToTime, 냛낷),
-                        냛넌,
+                        TimeZoneInfo.ConvertTimeFromUtc(fromTimeDt, exchangeTimeZone),
+                        TimeZoneInfo.ConvertTimeFromUtc(requestParameters.ToTime, exchangeTimeZone),
+                        timeSalesSessionFilter,
                         requestParameters.CancellationToken);
 
                 var rez = new List<IHistoryItem>();
@@ -283,7 +283,7 @@ public sealed partial class ElraZo : Vendor
                 // the unclamped range.
                 if (timeAggregation.Period < Period.DAY1)
                 {
-                    var maxPeriod = GetPeriod(timeAggregation.Period, 냛넌);
+                    var maxPeriod = GetPeriod(timeAggregation.Period, timeSalesSessionFilter);
 
                     var fromTimeDt = requestParameters.FromTime;
                     if (Core.Instance.TimeUtils.DateTimeUtcNow - fromTimeDt > maxPeriod)
@@ -297,12 +297,12 @@ public sealed partial class ElraZo : Vendor
 
                     var response =
                         RestClient.GetTimeSales(
-                             냊낮,
+                             restClient,
                             requestParameters.SymbolId,
                             GetPeriod(timeAggregation.Period),
-                            TimeZoneInfo.ConvertTimeFromUtc(fromTimeDt, 냛낷),
-                            TimeZoneInfo.ConvertTimeFromUtc(requestParameters.ToTime, 냛낷),
-                            냛넌,
+                            TimeZoneInfo.ConvertTimeFromUtc(fromTimeDt, exchangeTimeZone),
+                            TimeZoneInfo.ConvertTimeFromUtc(requestParameters.ToTime, exchangeTimeZone),
+                            timeSalesSessionFilter,
                             requestParameters.CancellationToken);
 
                     return response.Series.Data.Select(
@@ -320,7 +320,7 @@ public sealed partial class ElraZo : Vendor
 
                 var responses =
                     RestClient.GetHistory(
-                         냊낮,
+                         restClient,
                         requestParameters.SymbolId,
                         GetPeriod(timeAggregation.Period),
                         requestParameters.FromTime,
@@ -359,7 +359,7 @@ public sealed partial class ElraZo : Vendor
     };
 
     /// <summary>
-    /// Returns how far back intraday data may be requested, chosen by the mode in 냛넌 and the bar
+    /// Returns how far back intraday data may be requested, chosen by the mode in timeSalesSessionFilter and the bar
     /// period. Example: in the second mode a 1-minute request reaching back 30 days is cut to the
     /// last 20 days. Any other period or mode throws, so callers must only pass TICK1 or periods
     /// below DAY1.
@@ -393,22 +393,22 @@ public sealed partial class ElraZo : Vendor
     {
         // All three subscription sets share this one lock. The event is set after the lock is
         // released so the streaming loop can wake and rebuild its request.
-        lock (냛냎)
+        lock (quoteSubscriptions)
         {
             switch (parameters.SubscribeType)
             {
                 case SubscribeQuoteType.Quote:
-                    냛냎.Add(parameters.SymbolId);
+                    quoteSubscriptions.Add(parameters.SymbolId);
                     break;
                 case SubscribeQuoteType.Level2:
-                    냛낣.Add(parameters.SymbolId);
+                    depthSubscriptions.Add(parameters.SymbolId);
                     break;
                 case SubscribeQuoteType.Last:
-                    냛낰.Add(parameters.SymbolId);
+                    tradeSubscriptions.Add(parameters.SymbolId);
                     break;
             }
         }
-        냛냯.Set();
+        subscriptionsChanged.Set();
     }
 
     /// <summary>
@@ -417,22 +417,22 @@ public sealed partial class ElraZo : Vendor
     /// <param name="parameters">Subscription parameters</param>
     public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
     {
-        lock (냛냎)
+        lock (quoteSubscriptions)
         {
             switch (parameters.SubscribeType)
             {
                 case SubscribeQuoteType.Quote:
-                    냛냎.Remove(parameters.SymbolId);
+                    quoteSubscriptions.Remove(parameters.SymbolId);
                     break;
                 case SubscribeQuoteType.Level2:
-                    냛낣.Remove(parameters.SymbolId);
+                    depthSubscriptions.Remove(parameters.SymbolId);
                     break;
                 case SubscribeQuoteType.Last:
-                    냛낰.Remove(parameters.SymbolId);
+                    tradeSubscriptions.Remove(parameters.SymbolId);
                     break;
             }
         }
-        냛냯.Set();
+        subscriptionsChanged.Set();
     }
 
     private void UpdateStreamingSubscriptions(CancellationToken cancellationToken)
@@ -444,18 +444,18 @@ public sealed partial class ElraZo : Vendor
         {
             // The event is reset right after the wait, so changes made while a request is being
             // sent set it again and trigger one more pass.
-            냛냯.Wait(cancellationToken);
-            냛냯.Reset();
+            subscriptionsChanged.Wait(cancellationToken);
+            subscriptionsChanged.Reset();
 
             try
             {
                 var filter = new List<string> { a.r.낒낿() };
                 string[] symbols = null;
 
-                lock (냛냎)
+                lock (quoteSubscriptions)
                 {
                     symbols
-                        = 냛냎.Union(냛낣).Union(냛낰).Distinct().ToArray();
+                        = quoteSubscriptions.Union(depthSubscriptions).Union(tradeSubscriptions).Distinct().ToArray();
 
                     // With no subscriptions, continue skips the send and the delay and goes back
                     // to waiting on the event.
@@ -466,13 +466,13 @@ public sealed partial class ElraZo : Vendor
 
                     // Quote and depth subscriptions need the same stream filter; trade
                     // subscriptions add a separate one.
-                    if (냛냎.Any() || 냛낣.Any())
+                    if (quoteSubscriptions.Any() || depthSubscriptions.Any())
                     {
                         filter.Add(a.r.낒낒());
                     }
 
 
-                    if (냛낰.Any())
+                    if (tradeSubscriptions.Any())
                     {
                         filter.Add(a.r.낒낭());
                     }
@@ -480,22 +480,22 @@ public sealed partial class ElraZo : Vendor
 
                 // The streaming session is renewed once it is older than five minutes, before a
                 // request is built from its session id.
-                if (Core.Instance.TimeUtils.DateTimeUtcNow - 냊낞.냛냒 >
+                if (Core.Instance.TimeUtils.DateTimeUtcNow - streamingSession.냛냒 >
                     TimeSpan.FromMinutes(5))
                 {
-                    냊낞 = RestClient.CreateStreamingSession(냊낮, cancellationToken);
+                    streamingSession = RestClient.CreateStreamingSession(restClient, cancellationToken);
                 }
 
                 var request =
                     JsonSerializer.Serialize(
                         new WebSocketRequestMarketUpdates
                         {
-                            SessionId = 냊낞.Stream.SessionId,
+                            SessionId = streamingSession.Stream.SessionId,
                             Symbols = symbols,
                             Filter = filter.ToArray()
                         });
 
-                냛낿.Send(request);
+                marketSocket.Send(request);
             }
             catch (Exception e)
             {
@@ -521,14 +521,14 @@ public sealed partial class ElraZo : Vendor
                 // The sets are read here without the lock used by SubscribeSymbol, so a concurrent
                 // change can make this read throw; the catch below logs that and the loop carries
                 // on.
-                var symbols = 냛냎.Union(냛낣).Union(냛낰).ToArray();
+                var symbols = quoteSubscriptions.Union(depthSubscriptions).Union(tradeSubscriptions).ToArray();
                 if (!symbols.Any())
                 {
                     Task.Delay(sleepBetweenGetQuotes, cancellationToken).Wait(cancellationToken);
                     continue;
                 }
 
-                var response = RestClient.GetQuotes(냊낮, symbols, false, cancellationToken);
+                var response = RestClient.GetQuotes(restClient, symbols, false, cancellationToken);
                 if (response.Quotes == null)
                 {
                     Task.Delay(sleepBetweenGetQuotes, cancellationToken).Wait(cancellationToken);
@@ -550,14 +550,14 @@ public sealed partial class ElraZo : Vendor
 
                     // The latest quote is cached per symbol whether or not a Quote subscription
                     // exists.
-                    냛냂[message.SymbolId] = message;
+                    latestQuotes[message.SymbolId] = message;
 
-                    if (냛냎.Contains(item.Symbol))
+                    if (quoteSubscriptions.Contains(item.Symbol))
                     {
                         PushMessage(message);
                     }
 
-                    if (냛낣.Contains(item.Symbol))
+                    if (depthSubscriptions.Contains(item.Symbol))
                     {
                         // Depth is built from the same top-of-book data, giving a single ask level
                         // and a single bid level, each with its own timestamp.
@@ -590,7 +590,7 @@ public sealed partial class ElraZo : Vendor
                         });
                     }
 
-                    if (냛낰.Contains(item.Symbol))
+                    if (tradeSubscriptions.Contains(item.Symbol))
                     {
                         PushMessage(new Last(
                             item.Symbol,
@@ -601,9 +601,9 @@ public sealed partial class ElraZo : Vendor
 
                     // A day bar goes out for any subscribed symbol, stamped with the current UTC
                     // time rather than a server time.
-                    if (냛냎.Contains(item.Symbol) ||
-                        냛낣.Contains(item.Symbol) ||
-                        냛낰.Contains(item.Symbol))
+                    if (quoteSubscriptions.Contains(item.Symbol) ||
+                        depthSubscriptions.Contains(item.Symbol) ||
+                        tradeSubscriptions.Contains(item.Symbol))
                     {
                         PushMessage(new DayBar(item.Symbol, Core.Instance.TimeUtils.DateTimeUtcNow)
                         {
@@ -697,7 +697,7 @@ public sealed partial class ElraZo : Vendor
     public override IList<MessageAccount> GetAccounts(CancellationToken token)
     {
         var rez = new List<MessageAccount>();
-        var profile = RestClient.GetProfile(냊낮, token).Profile;
+        var profile = RestClient.GetProfile(restClient, token).Profile;
         foreach (var account in profile.Account)
         {
             // On cancellation the accounts gathered so far are returned instead of an exception.
@@ -706,14 +706,14 @@ public sealed partial class ElraZo : Vendor
                 return rez;
             }
             // Each account number is recorded as it is seen. Repeated polling adds it again, so
-            // how duplicates behave depends on the collection type of 냛냶. The poll and the core's
+            // how duplicates behave depends on the collection type of accountNumbers. The poll and the core's
             // connect read the accounts at once, so the set is written under its lock.
-            lock (냛냶)
-                냛냶.Add(account.AccountNumber);
+            lock (accountNumbers)
+                accountNumbers.Add(account.AccountNumber);
 
             var response =
                 RestClient.GetBalances(
-                    냊낮,
+                    restClient,
                     account.AccountNumber,
                     token);
 
