@@ -105,9 +105,9 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 				ClosePrice = trade.Price,
 				Quantity = (double)closedQuantity,
 				Side = side
-			}, 냼넍);
-			double fee = 냼냅?.CalculateFee((double)closedQuantity, trade.PositionImpactType, trade.Price) ?? 0.0;
-			string quotingCurrencyAssetID = 냼넍.QuotingCurrencyAssetID;
+			}, messageSymbol);
+			double fee = feeCalculator?.CalculateFee((double)closedQuantity, trade.PositionImpactType, trade.Price) ?? 0.0;
+			string quotingCurrencyAssetID = messageSymbol.QuotingCurrencyAssetID;
 			trade.GrossPnl = new PnLItem
 			{
 				Value = grossPnl,
@@ -140,17 +140,17 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 				Size = trade.Quantity
 			});
 			trade.PositionImpactType = PositionImpactType.Open;
-			double fee = 냼냅?.CalculateFee(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0.0;
+			double fee = feeCalculator?.CalculateFee(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0.0;
 			trade.Fee = new PnLItem
 			{
 				Value = fee,
-				AssetID = 냼넍.QuotingCurrencyAssetID
+				AssetID = messageSymbol.QuotingCurrencyAssetID
 			};
 			// An opening trade realizes no profit, so its net result is only the fee.
 			trade.NetPnl = new PnLItem
 			{
 				Value = fee,
-				AssetID = 냼넍.QuotingCurrencyAssetID
+				AssetID = messageSymbol.QuotingCurrencyAssetID
 			};
 		}
 		// While lots remain, the position is rebuilt with a weighted average price and sent as an
@@ -159,7 +159,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		if (leg.OpenTrades.Any())
 		{
 			decimal totalSize = leg.OpenTrades.Sum((EmulatorBasedHelper.PriceLevelItem item) => (decimal)item.Size);
-			leg.Position = new MessageOpenPosition(냼넍.Id)
+			leg.Position = new MessageOpenPosition(messageSymbol.Id)
 			{
 				PositionId = (side == Side.Buy ? buyPositionId : sellPositionId),
 				AccountId = trade.AccountId,
@@ -179,7 +179,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		leg.Position = null;
 		// The leg's last unrealized result is reported before the field is reset, so the change
 		// can be taken off any shown totals.
-		base.낿(냼낞, leg.UnrealizedPl, null);
+		base.낿(accountId, leg.UnrealizedPl, null);
 		leg.UnrealizedPl = null;
 	}
 
@@ -202,7 +202,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		{
 			sellLeg.UnrealizedPl = 낿(sellLeg.Position, dom, sellLeg.UnrealizedPl?.Swaps.Value ?? 0.0);
 		}
-		낿(냼낞, previousPnl, CreateTotalPnl());
+		낿(accountId, previousPnl, CreateTotalPnl());
 	}
 
 	public override PnL? 낿(string positionId)
@@ -244,7 +244,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		{
 			AddSwap(sellLeg, swap);
 		}
-		낿(냼낞, previousPnl, CreateTotalPnl());
+		낿(accountId, previousPnl, CreateTotalPnl());
 	}
 
 	internal override string? 낭(string positionId)
@@ -258,10 +258,10 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		{
 			leg.UnrealizedPl = new PnL
 			{
-				GrossPnL = new PnLItem { Value = 0.0, AssetID = 냼넍.QuotingCurrencyAssetID },
-				NetPnL = new PnLItem { Value = 0.0, AssetID = 냼넍.QuotingCurrencyAssetID },
-				Fee = new PnLItem { Value = 0.0, AssetID = 냼넍.QuotingCurrencyAssetID },
-				Swaps = new PnLItem { Value = swap, AssetID = 냼넍.QuotingCurrencyAssetID }
+				GrossPnL = new PnLItem { Value = 0.0, AssetID = messageSymbol.QuotingCurrencyAssetID },
+				NetPnL = new PnLItem { Value = 0.0, AssetID = messageSymbol.QuotingCurrencyAssetID },
+				Fee = new PnLItem { Value = 0.0, AssetID = messageSymbol.QuotingCurrencyAssetID },
+				Swaps = new PnLItem { Value = swap, AssetID = messageSymbol.QuotingCurrencyAssetID }
 			};
 			return;
 		}
@@ -305,22 +305,22 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 			GrossPnL = new PnLItem
 			{
 				Value = (buyLeg.UnrealizedPl?.GrossPnL.Value ?? 0.0) + (sellLeg.UnrealizedPl?.GrossPnL.Value ?? 0.0),
-				AssetID = 냼넍.QuotingCurrencyAssetID
+				AssetID = messageSymbol.QuotingCurrencyAssetID
 			},
 			NetPnL = new PnLItem
 			{
 				Value = (buyLeg.UnrealizedPl?.NetPnL.Value ?? 0.0) + (sellLeg.UnrealizedPl?.NetPnL.Value ?? 0.0),
-				AssetID = 냼넍.QuotingCurrencyAssetID
+				AssetID = messageSymbol.QuotingCurrencyAssetID
 			},
 			Fee = new PnLItem
 			{
 				Value = (buyLeg.UnrealizedPl?.Fee.Value ?? 0.0) + (sellLeg.UnrealizedPl?.Fee.Value ?? 0.0),
-				AssetID = 냼넍.QuotingCurrencyAssetID
+				AssetID = messageSymbol.QuotingCurrencyAssetID
 			},
 			Swaps = new PnLItem
 			{
 				Value = (buyLeg.UnrealizedPl?.Swaps.Value ?? 0.0) + (sellLeg.UnrealizedPl?.Swaps.Value ?? 0.0),
-				AssetID = 냼넍.QuotingCurrencyAssetID
+				AssetID = messageSymbol.QuotingCurrencyAssetID
 			}
 		};
 	}

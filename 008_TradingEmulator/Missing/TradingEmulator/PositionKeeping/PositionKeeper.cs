@@ -12,22 +12,22 @@ namespace TradingEmulator.PositionKeeping;
 internal abstract class PositionKeeper
 {
     /// <summary>The symbol the positions are in.</summary>
-    protected readonly MessageSymbol 냼넍;
+    protected readonly MessageSymbol messageSymbol;
 
     /// <summary>The symbol's fee calculator; null when the symbol has no fee settings.</summary>
-    protected readonly IFeeCalculator? 냼냅;
+    protected readonly IFeeCalculator? feeCalculator;
 
     /// <summary>The account the positions belong to.</summary>
-    protected readonly string 냼낞;
+    protected readonly string accountId;
 
     private event Action<Message>? MessageRaised;
     private event Action<string, PnL, PnL>? PnLChanged;
 
     protected PositionKeeper(MessageSymbol symbol, IFeeCalculator? feeCalculator, string accountId)
     {
-        this.냼넍 = symbol;
-        this.냼냅 = feeCalculator;
-        this.냼낞 = accountId;
+        this.messageSymbol = symbol;
+        this.feeCalculator = feeCalculator;
+        this.accountId = accountId;
     }
 
     public abstract IEnumerable<MessageOpenPosition> AllPositions { get; }
@@ -99,16 +99,16 @@ internal abstract class PositionKeeper
             _ => double.NaN,
         };
 
-        double fee = this.냼냅?.CalculateFee(position.Quantity, PositionImpactType.Close, closePrice) ?? 0.0;
+        double fee = this.feeCalculator?.CalculateFee(position.Quantity, PositionImpactType.Close, closePrice) ?? 0.0;
         double gross = 낿(new PnLRequestParameters
         {
             OpenPrice = position.OpenPrice,
             ClosePrice = closePrice,
             Quantity = position.Quantity,
             Side = position.Side,
-        }, this.냼넍);
+        }, this.messageSymbol);
 
-        string assetId = this.냼넍.QuotingCurrencyAssetID;
+        string assetId = this.messageSymbol.QuotingCurrencyAssetID;
         return new PnL
         {
             GrossPnL = new PnLItem { Value = gross, AssetID = assetId },

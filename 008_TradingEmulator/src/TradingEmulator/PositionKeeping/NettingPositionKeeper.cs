@@ -59,16 +59,16 @@ internal sealed class NettingPositionKeeper : PositionKeeper
             trade.PositionImpactType = PositionImpactType.OpenPosition;
             side = trade.Side;
             // Opening fills have no gross result, so net equals the fee alone.
-            var fee = this.냼냅?.CalculateFee(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0;
+            var fee = this.feeCalculator?.CalculateFee(trade.Quantity, trade.PositionImpactType, trade.Price) ?? 0;
             trade.Fee = new PnLItem
             {
                 Value = fee,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
+                AssetID = this.messageSymbol.QuotingCurrencyAssetID,
             };
             trade.NetPnl = new PnLItem
             {
                 Value = fee,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
+                AssetID = this.messageSymbol.QuotingCurrencyAssetID,
             };
         }
         else
@@ -130,10 +130,10 @@ internal sealed class NettingPositionKeeper : PositionKeeper
                     Quantity = (double)closeQuantity,
                     Side = trade.Side == Side.Buy ? Side.Sell : Side.Buy,
                 },
-                this.냼넍);
-            var fee = this.냼냅?.CalculateFee((double)closeQuantity, trade.PositionImpactType, trade.Price) ?? 0;
+                this.messageSymbol);
+            var fee = this.feeCalculator?.CalculateFee((double)closeQuantity, trade.PositionImpactType, trade.Price) ?? 0;
 
-            var assetId = this.냼넍.QuotingCurrencyAssetID;
+            var assetId = this.messageSymbol.QuotingCurrencyAssetID;
             trade.GrossPnl = new PnLItem
             {
                 Value = price,
@@ -171,7 +171,7 @@ internal sealed class NettingPositionKeeper : PositionKeeper
         // weighted average of all remaining lots and it keeps the same position id.
         if (totalQuantity > 0)
         {
-            this.state.Position = new MessageOpenPosition(this.냼넍.Id)
+            this.state.Position = new MessageOpenPosition(this.messageSymbol.Id)
             {
                 PositionId = this.positionId,
                 AccountId = trade.AccountId,
@@ -197,7 +197,7 @@ internal sealed class NettingPositionKeeper : PositionKeeper
             this.state.Position = null;
             // The last unrealized value is reported as moving to null so listeners can drop it,
             // and it is reset only after that report.
-            base.낿(this.냼낞, this.state.UnrealizedPl, null);
+            base.낿(this.accountId, this.state.UnrealizedPl, null);
             this.state.UnrealizedPl = null;
         }
     }
@@ -217,29 +217,29 @@ internal sealed class NettingPositionKeeper : PositionKeeper
                 GrossPnL = new PnLItem
                 {
                     Value = this.state.UnrealizedPl.GrossPnL.Value,
-                    AssetID = this.냼넍.QuotingCurrencyAssetID,
+                    AssetID = this.messageSymbol.QuotingCurrencyAssetID,
                 },
                 NetPnL = new PnLItem
                 {
                     Value = this.state.UnrealizedPl.NetPnL.Value,
-                    AssetID = this.냼넍.QuotingCurrencyAssetID,
+                    AssetID = this.messageSymbol.QuotingCurrencyAssetID,
                 },
                 Fee = new PnLItem
                 {
                     Value = this.state.UnrealizedPl.Fee.Value,
-                    AssetID = this.냼넍.QuotingCurrencyAssetID,
+                    AssetID = this.messageSymbol.QuotingCurrencyAssetID,
                 },
                 Swaps = new PnLItem
                 {
                     Value = this.state.UnrealizedPl.Swaps.Value,
-                    AssetID = this.냼넍.QuotingCurrencyAssetID,
+                    AssetID = this.messageSymbol.QuotingCurrencyAssetID,
                 },
             };
         // Accumulated swaps are carried into each recomputation, so price updates never reset
         // them.
         this.state.UnrealizedPl = this.낿(this.state.Position, dom, this.state.UnrealizedPl?.Swaps.Value ?? 0);
 
-        this.낿(this.냼낞, prev, this.state.UnrealizedPl);
+        this.낿(this.accountId, prev, this.state.UnrealizedPl);
     }
 
     /// <inheritdoc />
@@ -262,10 +262,10 @@ internal sealed class NettingPositionKeeper : PositionKeeper
 
         this.state.UnrealizedPl ??= new PnL
         {
-            GrossPnL = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
-            NetPnL = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
-            Fee = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
-            Swaps = new PnLItem { Value = 0, AssetID = this.냼넍.QuotingCurrencyAssetID },
+            GrossPnL = new PnLItem { Value = 0, AssetID = this.messageSymbol.QuotingCurrencyAssetID },
+            NetPnL = new PnLItem { Value = 0, AssetID = this.messageSymbol.QuotingCurrencyAssetID },
+            Fee = new PnLItem { Value = 0, AssetID = this.messageSymbol.QuotingCurrencyAssetID },
+            Swaps = new PnLItem { Value = 0, AssetID = this.messageSymbol.QuotingCurrencyAssetID },
         };
 
         var prev = new PnL
@@ -273,22 +273,22 @@ internal sealed class NettingPositionKeeper : PositionKeeper
             GrossPnL = new PnLItem
             {
                 Value = this.state.UnrealizedPl!.GrossPnL.Value,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
+                AssetID = this.messageSymbol.QuotingCurrencyAssetID,
             },
             NetPnL = new PnLItem
             {
                 Value = this.state.UnrealizedPl!.NetPnL.Value,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
+                AssetID = this.messageSymbol.QuotingCurrencyAssetID,
             },
             Fee = new PnLItem
             {
                 Value = this.state.UnrealizedPl!.Fee.Value,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
+                AssetID = this.messageSymbol.QuotingCurrencyAssetID,
             },
             Swaps = new PnLItem
             {
                 Value = this.state.UnrealizedPl.Swaps.Value,
-                AssetID = this.냼넍.QuotingCurrencyAssetID,
+                AssetID = this.messageSymbol.QuotingCurrencyAssetID,
             },
         };
 
@@ -296,7 +296,7 @@ internal sealed class NettingPositionKeeper : PositionKeeper
         // before value.
         this.state.UnrealizedPl.Swaps.Value += swap;
 
-        this.낿(this.냼낞, prev, this.state.UnrealizedPl);
+        this.낿(this.accountId, prev, this.state.UnrealizedPl);
     }
 
     /// <inheritdoc />
