@@ -130,14 +130,14 @@ namespace HyperliquidVendor
 						{
 							return ConnectionResult.CreateFail(loc._(a.m.낟(), null, a.m.냕()), null);
 						}
-						냯.냯냭 o = new 냯.냯냭(낣.HyperliquidConverter.CreateSettings(text2, text3, isMainnet));
-						currentVendor = new 냯.냯너(o);
+						냯.HyperliquidTradingClient o = new 냯.HyperliquidTradingClient(낣.HyperliquidConverter.CreateSettings(text2, text3, isMainnet));
+						currentVendor = new 냯.HyperliquidTradingVendor(o);
 					}
 				}
 				else
 				{
-					낣.낣낹 o = new 낣.낣낹(낣.HyperliquidConverter.CreateSettings(isMainnet));
-					currentVendor = new 낣.낣내(o);
+					낣.HyperliquidInfoClient o = new 낣.HyperliquidInfoClient(낣.HyperliquidConverter.CreateSettings(isMainnet));
+					currentVendor = new 낣.HyperliquidInfoVendor(o);
 				}
 			}
 			// If the selected value matches neither mode, currentVendor is still null here and

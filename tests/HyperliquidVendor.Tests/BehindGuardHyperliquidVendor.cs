@@ -7,8 +7,8 @@ namespace HyperliquidVendor.Tests;
 /// The part's HyperliquidVendor behind its integrity guard. Its static constructor checks the Authenticode signature of
 /// the core's and its own file and ends the process (Environment.Exit) when they are not signed, as in this build. This
 /// vendor does what HyperliquidVendor.Connect does after the guard: by the mode setting it builds the Info-mode vendor
-/// (낣내 over 낣낹) or the Trading-mode vendor (냯너 over 냯냭, with the wallet and its key) from the connection settings
-/// 낣냓, whose REST and WebSocket addresses are here settings (the part takes them from its hidden strings), and
+/// (HyperliquidInfoVendor over HyperliquidInfoClient) or the Trading-mode vendor (HyperliquidTradingVendor over HyperliquidTradingClient, with the wallet and its key) from the connection settings
+/// HyperliquidVendorSettings, whose REST and WebSocket addresses are here settings (the part takes them from its hidden strings), and
 /// forwards the core's calls to it.
 /// </summary>
 public sealed class BehindGuardHyperliquidVendor : Vendor
@@ -59,11 +59,11 @@ public sealed class BehindGuardHyperliquidVendor : Vendor
         var ws = settings.GetValue<string>(new[] { WS_URL });
         if (settings.GetValue<string>(new[] { CONNECTION }) == TRADING)
         {
-            var client = new 냯.냯냭(new 낣.낣냓(settings.GetValue<string>(new[] { USER }), settings.GetValue<string>(new[] { SECRET }), rest, ws, true));
-            vendor = new 냯.냯너(client);
+            var client = new 냯.HyperliquidTradingClient(new 낣.HyperliquidVendorSettings(settings.GetValue<string>(new[] { USER }), settings.GetValue<string>(new[] { SECRET }), rest, ws, true));
+            vendor = new 냯.HyperliquidTradingVendor(client);
         }
         else
-            vendor = new 낣.낣내(new 낣.낣낹(new 낣.낣냓(rest, ws, true)));
+            vendor = new 낣.HyperliquidInfoVendor(new 낣.HyperliquidInfoClient(new 낣.HyperliquidVendorSettings(rest, ws, true)));
         vendor.NewMessage += OnInnerMessage;
         return vendor.Connect(parameters);
     }

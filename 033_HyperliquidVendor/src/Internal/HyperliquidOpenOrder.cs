@@ -28,7 +28,7 @@ namespace HyperliquidVendor.Internal
         /// Prices and sizes arrive as text; the numeric view is parsed on every read with 0 as the
         /// fallback.
         /// </summary>
-        public double LimitPx => 낣.낣넋.낿(FormattedLimitPx, 0d);
+        public double LimitPx => NumberParser.ParseOrDefault(FormattedLimitPx, 0d);
         [JsonProperty("oid")]
         public long Oid { get; set; }
         [JsonProperty("orderType")]
@@ -36,14 +36,14 @@ namespace HyperliquidVendor.Internal
         public string Tif { get; set; }
         [JsonProperty("origSz")]
         public string FormattedOrigSz { get; set; }
-        public double OrigSz => 낣.낣넋.낿(FormattedOrigSz, 0d);
+        public double OrigSz => NumberParser.ParseOrDefault(FormattedOrigSz, 0d);
         [JsonProperty("reduceOnly")]
         public bool ReduceOnly { get; set; }
         [JsonProperty("side")]
         public string Side { get; set; }
         [JsonProperty("sz")]
         public string FormattedSz { get; set; }
-        public double Sz => 낣.낣넋.낿(FormattedSz, 0d);
+        public double Sz => NumberParser.ParseOrDefault(FormattedSz, 0d);
         [JsonProperty("timestamp")]
         public long Timestamp { get; set; }
         /// <summary>
@@ -57,7 +57,7 @@ namespace HyperliquidVendor.Internal
         /// <summary>
         /// Non-trigger orders may carry no trigger price, so an empty or null value reads as 0.
         /// </summary>
-        public double TriggerPx => string.IsNullOrEmpty(FormattedTriggerPx) ? 0 : 낣.낣넋.낿(FormattedTriggerPx, 0d);
+        public double TriggerPx => string.IsNullOrEmpty(FormattedTriggerPx) ? 0 : NumberParser.ParseOrDefault(FormattedTriggerPx, 0d);
 
         public HyperliquidOpenOrder()
         {
@@ -67,7 +67,7 @@ namespace HyperliquidVendor.Internal
         /// Builds an order from a status message; order type, TIF and trigger price stay unset
         /// until the detail overload of Update runs.
         /// </summary>
-        public HyperliquidOpenOrder(낣.낣냢 o)
+        public HyperliquidOpenOrder(Models.HyperliquidOrderUpdate o)
         {
             SymbolName = o.OrderInfo.SymbolName;
             Status = o.Status;
@@ -79,7 +79,7 @@ namespace HyperliquidVendor.Internal
             Timestamp = o.StatusTimestamp;
         }
 
-        public void Update(낣.낣냢 o)
+        public void Update(Models.HyperliquidOrderUpdate o)
         {
             Status = o.Status;
             FormattedLimitPx = o.OrderInfo.FormattedLimitPrice;
@@ -98,7 +98,7 @@ namespace HyperliquidVendor.Internal
         /// <summary>
         /// Fills only the fields that status messages do not carry.
         /// </summary>
-        public void Update(낣.낣넂.낿 o)
+        public void Update(Models.HyperliquidOpenOrders.Order o)
         {
             OrderType = o.OrderType;
             Tif = o.TIF;

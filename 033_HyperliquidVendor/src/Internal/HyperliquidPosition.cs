@@ -15,12 +15,12 @@ namespace HyperliquidVendor.Internal
         public int Token { get; set; }
         [JsonProperty("hold")]
         public string FormattedHold { get; set; }
-        public double Hold => 낣.낣넋.낿(FormattedHold, 0d);
+        public double Hold => NumberParser.ParseOrDefault(FormattedHold, 0d);
         [JsonProperty("total")]
         public string FormattedTotal { get; set; }
-        public double Total => 낣.낣넋.낿(FormattedTotal, 0d);
+        public double Total => NumberParser.ParseOrDefault(FormattedTotal, 0d);
         [JsonProperty("entryNtl")]
         public string FormattedEntryNtl { get; set; }
-        public double EntryNtl => 낣.낣넋.낿(FormattedEntryNtl, 0d);
+        public double EntryNtl => NumberParser.ParseOrDefault(FormattedEntryNtl, 0d);
     }
 }

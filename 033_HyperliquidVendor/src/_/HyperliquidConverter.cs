@@ -10,14 +10,14 @@ namespace 낣
 		/// <summary>
 		/// Market-data-only settings carry no user or secret.
 		/// </summary>
-		public static 낣냓 CreateSettings(bool isMainnet)
+		public static HyperliquidVendorSettings CreateSettings(bool isMainnet)
 		{
-			return new 낣냓(a.m.낰(), a.m.낣(), isMainnet);
+			return new HyperliquidVendorSettings(a.m.낰(), a.m.낣(), isMainnet);
 		}
 
-		public static 낣냓 CreateSettings(string user, string secret, bool isMainnet)
+		public static HyperliquidVendorSettings CreateSettings(string user, string secret, bool isMainnet)
 		{
-			return new 낣냓(user, secret, a.m.낰(), a.m.낣(), isMainnet);
+			return new HyperliquidVendorSettings(user, secret, a.m.낰(), a.m.낣(), isMainnet);
 		}
 
 		public static SymbolType ToSymbolType(HyperliquidSymbolType symbolType)

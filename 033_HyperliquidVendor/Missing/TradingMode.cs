@@ -20,7 +20,7 @@ namespace 냯
 	/// to {rest}exchange, and the wallet's streams: order status updates (orderUpdates), new fills (userFills) and the
 	/// account as it changes (clearinghouseState).
 	/// </summary>
-	internal class 냯냭 : 낣.낣낹
+	internal class HyperliquidTradingClient : 낣.HyperliquidInfoClient
 	{
 		private long lastNonce;
 		private readonly ConcurrentDictionary<long, HyperliquidOpenOrder> orders = new();
@@ -37,7 +37,7 @@ namespace 냯
 
 		public bool IsMainnet { get; }
 
-		public 냯냭(낣.낣냓 settings) : base(settings)
+		public HyperliquidTradingClient(낣.HyperliquidVendorSettings settings) : base(settings)
 		{
 			IsMainnet = settings.IsMainnet;
 		}
@@ -65,7 +65,7 @@ namespace 냯
 			switch (channel)
 			{
 				case "orderUpdates":
-					foreach (var update in data.ToObject<낣.낣냢[]>())
+					foreach (var update in data.ToObject<HyperliquidOrderUpdate[]>())
 					{
 						var order = orders.GetOrAdd(update.OrderInfo.Id, _ => new HyperliquidOpenOrder(update));
 						order.Update(update);
@@ -170,12 +170,12 @@ namespace 냯
 	/// Trading-mode vendor: market data as in Info mode, plus the wallet's account, positions, open orders, and placing
 	/// and cancelling limit orders.
 	/// </summary>
-	internal class 냯너 : 낣.낣내
+	internal class HyperliquidTradingVendor : 낣.HyperliquidInfoVendor
 	{
-		private readonly 냯냭 client;
+		private readonly HyperliquidTradingClient client;
 		private readonly HashSet<string> positionIds = new();
 
-		public 냯너(냯냭 client) : base(client)
+		public HyperliquidTradingVendor(HyperliquidTradingClient client) : base(client)
 		{
 			this.client = client;
 			client.OrderUpdated += order => PushMessage(order.Status == HyperliquidVendor.Reserved.OrderStatuses.Open ? ToMessage(order) : new MessageCloseOrder { OrderId = order.Oid.ToString() });
