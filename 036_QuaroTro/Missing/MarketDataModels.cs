@@ -8,8 +8,8 @@ namespace QuaroTro.API
     internal enum QuavaBexProductType { Spot, Perpetual }
 
     /// <summary>
-    /// The kinds of a market's subscription that QuavaBexSymbolSubscription keeps, under the hidden names the client
+    /// The kinds of a market's subscription that QuavaBexSymbolSubscription keeps, under the names the client
     /// (QuavaBexPublicApi) gives them: quotes, order book, trades, and the market statistics the quotes come from.
     /// </summary>
-    internal enum QuavaBexSubscriptionType { 냽나, 냽냅, 냽넍, 냽낞 }
+    internal enum QuavaBexSubscriptionType { Quotes, OrderBook, Trades, MarketInfo }
 }

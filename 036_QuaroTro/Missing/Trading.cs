@@ -1,11 +1,9 @@
 // The trading side's absent types, written from their callers in QuavaBexIntegration and RabbitLinkerWs. The part
-// holds one exchange API under two generations of names (QuavaBex*, Rabbit* and the obfuscated 냂*); where a name's
+// holds one exchange API under two generations of names (QuavaBex*, Rabbit*); where a name's
 // type stands in the part under another name, it is joined here by an alias rather than written twice.
 global using CryptoIntegration = QuaroTro.Connection.QuavaBexMarketDataVendor;
 global using QuavaBexMarket = 냂.MarketInfo;
 global using RabbitSymbol = 냂.MarketInfo;
-global using 냂낧 = 냂.MarketInfo;
-global using 냂낖 = 냂.ChartResolution;
 // A market's best bid and ask (the quote QuavaBexSymbolSubscription keeps from the market statistics) is the part's
 // BestQuote.
 global using QuavaBexQuote = 냂.BestQuote;
@@ -34,7 +32,6 @@ global using RabbitModifyOrder = QuaroTro.API.Infrastructure.AmendOrderInfo;
 global using RabbitLinker = QuaroTro.VendorScaffolding.Credentials.VendorCredentials;
 global using RabbitWsRequest = QuaroTro.API.Messages.SubscriptionRequest;
 global using RabbitWsSubscribe = QuaroTro.API.Messages.ChannelPayload;
-global using 냂낔 = QuaroTro.API.IPlatformDependentVendorIntegration;
 global using QuavaBexIntegationBalanceCalculator = 냂.QuavaBexBalanceCalculator;
 // The private stream's raw-message handler is the part's stream delegate (IVendorWSInterface.cs).
 global using RawMessageHandler = 냂.JsonMessageHandler;

@@ -25,7 +25,7 @@ namespace 냂
 				: throw new NotSupportedException($"{a.n.넎()}{t}");
 		}
 
-		internal static string ToSymbolName(this 냂낧 t)
+		internal static string ToSymbolName(this MarketInfo t)
 		{
 			StringBuilder s = new StringBuilder()
 				.Append(t.MarketTitle)
@@ -43,9 +43,9 @@ namespace 냂
 		}
 
 		/// <summary>
-		/// Converts the specified <paramref name="t"/> to a <see cref="냂낖"/> period counted in whole minutes
+		/// Converts the specified <paramref name="t"/> to a <see cref="ChartResolution"/> period counted in whole minutes
 		/// </summary>
-		internal static 냂낖 ToVendorPeriod(this Period t) => (냂낖)(int)(t.Ticks / TimeSpan.TicksPerMinute);
+		internal static ChartResolution ToVendorPeriod(this Period t) => (ChartResolution)(int)(t.Ticks / TimeSpan.TicksPerMinute);
 
 		/// <summary>
 		/// Unlike ToSide, an unknown side gives AggressorFlag.None instead of throwing.

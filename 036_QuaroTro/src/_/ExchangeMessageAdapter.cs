@@ -1,4 +1,6 @@
 using ExchangeConnectors;
+using QuaroTro.API.Infrastructure;
+using QuaroTro.API.Messages;
 using StreamConnectionManager.Abstractions;
 using StreamConnectionManager.Models;
 using System;
@@ -26,7 +28,7 @@ namespace 냂
         private const string ChannelProperty = "channel";
         private const string PubProperty = "pub";
         private const string SubscribeProperty = "subscribe";
-        protected readonly 냂냏 brokerage;
+        protected readonly IStreamMetadataProvider brokerage;
         protected readonly JsonSerializerOptions jsonOptions;
         /// <summary>
         /// Replies are matched to waiting SendRequest calls by their message id.
@@ -40,7 +42,7 @@ namespace 냂
         private IStreamSender streamSender;
         protected abstract void ParseData(ref JsonElement data, string type, bool isSnapshot, out object result);
         public IStreamSender StreamSender { get => streamSender; set => streamSender = value; }
-        public ExchangeMessageAdapter(JsonSerializerOptions jsonSerializerOptions, 냂냏 Brokerage)
+        public ExchangeMessageAdapter(JsonSerializerOptions jsonSerializerOptions, IStreamMetadataProvider Brokerage)
         {
             this.brokerage = Brokerage;
             this.jsonOptions = jsonSerializerOptions;
@@ -51,7 +53,7 @@ namespace 냂
         {
             foreach (var stream in streams)
             {
-                var signal = new 낤.낤낒 { Subscribe = new 낤.낤낭 { Channel = stream.Name } };
+                var signal = new SubscriptionRequest { Subscribe = new ChannelPayload { Channel = stream.Name } };
                 this.subscriptions[signal.Id] = stream.Name;
                 this.Send(signal, token);
             }
@@ -61,7 +63,7 @@ namespace 냂
             foreach (var stream in streams)
             {
 
-                var signal = new 낤.낤낒 { Unsubscribe = new 낤.낤낭 { Channel = stream.Name } };
+                var signal = new SubscriptionRequest { Unsubscribe = new ChannelPayload { Channel = stream.Name } };
                 // Removes the entry keyed by the new unsubscribe message's id, not the id of the
                 // original subscribe.
                 this.subscriptions.Remove(signal.Id);
@@ -120,7 +122,7 @@ namespace 냂
                 }
                 if (subscriptions.TryGetValue(value, out var channel))
                 {
-                    if (brokerage.낿(channel, out streamMetadata, out var type))
+                    if (brokerage.TryGetStreamMetadata(channel, out streamMetadata, out var type))
                     {
                         if (doc.RootElement.TryGetProperty(a.n.낢(), out var data))
                         {
@@ -134,7 +136,7 @@ namespace 냂
             else
             {
                 if (doc.RootElement.TryGetProperty(a.n.낶(), out var columnNode) &&
-                    columnNode.TryGetProperty(a.n.낾(), out var channel) && brokerage.낿(channel.GetString(), out streamMetadata, out var type) &&
+                    columnNode.TryGetProperty(a.n.낾(), out var channel) && brokerage.TryGetStreamMetadata(channel.GetString(), out streamMetadata, out var type) &&
                     columnNode.TryGetProperty(a.n.낓(), out var data))
                 {
                     ParseData(ref data, type, false, out message);
@@ -166,7 +168,7 @@ namespace 냂
         {
             // Only this signal type carries the id needed to match a reply; other messages return
             // null.
-            if (message is not 냂낛 signal)
+            if (message is not WsRequest signal)
             {
                 return null;
             }

@@ -1,4 +1,5 @@
 using System.Text.Json;
+using QuaroTro.API.Models;
 using StreamConnectionManager.Models;
 
 namespace 냂;
@@ -9,10 +10,10 @@ namespace 냂;
 /// </summary>
 internal delegate void JsonMessageHandler(ref JsonElement index, string uid, string instrumentID, bool isUpdate);
 internal delegate void MessageHandler(string message);
-internal delegate void StateChangedHandler(냂낧 sender, 냂낱 target, bool connect);
-internal delegate void ClientEventHandler(냂낧 sender, 냂냛 args);
-internal delegate void ClientResultHandler(냂낧 sender, 냂냓 result);
-internal delegate void ClientMessageHandler(냂낧 sender, 냂냷 message);
+internal delegate void StateChangedHandler(MarketInfo sender, QuavaBexTicker target, bool connect);
+internal delegate void ClientEventHandler(MarketInfo sender, BestQuote args);
+internal delegate void ClientResultHandler(MarketInfo sender, QuavaBexTrade result);
+internal delegate void ClientMessageHandler(MarketInfo sender, QuavaBexOrderBook message);
 internal delegate void ItemReceivedHandler(냂냌 item);
 internal delegate void DataReceivedHandler(냂냊 data);
 internal delegate void UpdateReceivedHandler(낤.낤낰 update);

@@ -1,4 +1,6 @@
 using System.Text.Json;
+using QuaroTro.API.Infrastructure;
+using QuaroTro.API.Models;
 using TradingPlatform.BusinessLayer.Integration;
 using 냂;
 
@@ -11,7 +13,7 @@ namespace 낤
     internal class MarketDataMessageAdapter : ExchangeMessageAdapter
     {
         private const string InfoType = "info";
-        public MarketDataMessageAdapter(JsonSerializerOptions jsonSerializerOptions, 냂냏 Brokerage) : base(jsonSerializerOptions, Brokerage)
+        public MarketDataMessageAdapter(JsonSerializerOptions jsonSerializerOptions, IStreamMetadataProvider Brokerage) : base(jsonSerializerOptions, Brokerage)
         {
         }
         protected override void ParseData(ref JsonElement root, string type, bool isSnapshot, out object result)
@@ -19,7 +21,7 @@ namespace 낤
             result = null;
             if (type == a.n.냇())
             {
-                var l2Level = JsonSerializer.Deserialize<냂냺<냂냓[]>>(root, jsonOptions);
+                var l2Level = JsonSerializer.Deserialize<PublicationData<QuavaBexTrade[]>>(root, jsonOptions);
                 if (l2Level == null)
                     return;
                 // The snapshot flag comes from the caller, because the same payload shape arrives
@@ -29,7 +31,7 @@ namespace 낤
             }
             else if (type == a.n.넁())
             {
-                var l1Level = JsonSerializer.Deserialize<냂냺<냂냷>>(root, jsonOptions);
+                var l1Level = JsonSerializer.Deserialize<PublicationData<QuavaBexOrderBook>>(root, jsonOptions);
                 if (l1Level == null)
                     return;
                 l1Level.IsSnapshot = isSnapshot;
@@ -41,7 +43,7 @@ namespace 낤
                 // treated as executions.
                 if (!root.TryGetProperty(a.n.낒낚(), out _))
                 {
-                    var executions = JsonSerializer.Deserialize<냂냺<냂낱>>(root, jsonOptions);
+                    var executions = JsonSerializer.Deserialize<PublicationData<QuavaBexTicker>>(root, jsonOptions);
                     if (executions != null)
                     {
                         executions.IsSnapshot = isSnapshot;

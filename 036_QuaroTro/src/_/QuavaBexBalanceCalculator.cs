@@ -1,11 +1,12 @@
 namespace 냂
 {
     using TradingPlatform.BusinessLayer;
+    using QuaroTro.API;
     internal class QuavaBexBalanceCalculator : MarginBasedBalanceCalculator
     {
-        private readonly 냂낔 vendor;
+        private readonly IPlatformDependentVendorIntegration vendor;
 
-        public QuavaBexBalanceCalculator(냂낔 owner) => vendor = owner;
+        public QuavaBexBalanceCalculator(IPlatformDependentVendorIntegration owner) => vendor = owner;
 
         /// <summary>
         /// Returns null when no account is selected; otherwise the vendor supplies the amount in

@@ -9,6 +9,12 @@ namespace 냂
     using System.Text.Json;
     using System.Text.Json.Serialization;
     using System.Threading;
+    using QuaroTro.API;
+    using QuaroTro.API.Infrastructure;
+    using QuaroTro.API.Messages;
+    using QuaroTro.API.Models;
+    using QuaroTro.Connection;
+    using QuaroTro.VendorScaffolding.Credentials;
     using QuaroTro.API.JsonConverters;
     using QuaroTro.API.RequestBuilders;
     using StreamConnectionManager.Abstractions;
@@ -19,30 +25,30 @@ namespace 냂
     {
         #region Fields
 
-        private readonly 냂냗 owner;
+        private readonly VendorCredentials owner;
         private readonly HttpClient httpClient;
-        private readonly 냂냉 webSocket;
-        private readonly IDictionary<냂낧, 냂냾> symbolSubscriptions;
-        private readonly IDictionary<string, 냂냾> channelSubscriptions;
+        private readonly WebSocketApiClient webSocket;
+        private readonly IDictionary<MarketInfo, QuavaBexSymbolSubscription> symbolSubscriptions;
+        private readonly IDictionary<string, QuavaBexSymbolSubscription> channelSubscriptions;
         protected readonly JsonSerializerOptions jsonOptions;
         private TimeSpan roundTripTime;
-        private 냂냿 quoteHandlers;
-        private 냂낫 lastQuoteHandlers;
-        private 냂넊 marketInfoHandlers;
-        private 냂넊 openInterestHandlers;
-        private 냂냃 lastMarketInfoHandlers;
-        private 냂냍 errorHandlers;
+        private ClientResultHandler quoteHandlers;
+        private ClientEventHandler lastQuoteHandlers;
+        private ClientMessageHandler marketInfoHandlers;
+        private ClientMessageHandler openInterestHandlers;
+        private StateChangedHandler lastMarketInfoHandlers;
+        private MessageHandler errorHandlers;
 
         #endregion
 
         #region Constructor
 
-        public QuavaBexPublicApi(냂냗 owner)
+        public QuavaBexPublicApi(VendorCredentials owner)
         {
             this.owner = owner;
             this.httpClient = new HttpClient();
-            this.symbolSubscriptions = new ConcurrentDictionary<냂낧, 냂냾>();
-            this.channelSubscriptions = new ConcurrentDictionary<string, 냂냾>();
+            this.symbolSubscriptions = new ConcurrentDictionary<MarketInfo, QuavaBexSymbolSubscription>();
+            this.channelSubscriptions = new ConcurrentDictionary<string, QuavaBexSymbolSubscription>();
 
             this.jsonOptions = new JsonSerializerOptions
             {
@@ -58,7 +64,7 @@ namespace 냂
                 new JsonStringEnumMemberConverter()
             });
 
-            this.webSocket = new 냂냉(this.owner.Ws);
+            this.webSocket = new WebSocketApiClient(this.owner.Ws);
         }
 
         #endregion
@@ -79,37 +85,37 @@ namespace 냂
 
         #region Events
 
-        internal event 냂냿 Quote
+        internal event ClientResultHandler Quote
         {
             add => this.quoteHandlers += value;
             remove => this.quoteHandlers -= value;
         }
 
-        internal event 냂낫 LastQuote
+        internal event ClientEventHandler LastQuote
         {
             add => this.lastQuoteHandlers += value;
             remove => this.lastQuoteHandlers -= value;
         }
 
-        internal event 냂넊 MarketInfo
+        internal event ClientMessageHandler MarketInfo
         {
             add => this.marketInfoHandlers += value;
             remove => this.marketInfoHandlers -= value;
         }
 
-        internal event 냂넊 OpenInterest
+        internal event ClientMessageHandler OpenInterest
         {
             add => this.openInterestHandlers += value;
             remove => this.openInterestHandlers -= value;
         }
 
-        internal event 냂냃 LastMarketInfo
+        internal event StateChangedHandler LastMarketInfo
         {
             add => this.lastMarketInfoHandlers += value;
             remove => this.lastMarketInfoHandlers -= value;
         }
 
-        internal event 냂냍 Error
+        internal event MessageHandler Error
         {
             add => this.errorHandlers += value;
             remove => this.errorHandlers -= value;
@@ -123,13 +129,13 @@ namespace 냂
         {
             // Opens the socket first; handlers are attached only after a successful open, and the
             // final call passes the public token.
-            if (!this.webSocket.낿(cancellationToken, out error))
+            if (!this.webSocket.Connect(cancellationToken, out error))
                 return false;
 
-            this.webSocket.낿(new 냂넋(this.OnMessage));
-            this.webSocket.낿(new 냂냍(this.OnError));
+            this.webSocket.DataReceived += new JsonMessageHandler(this.OnMessage);
+            this.webSocket.ErrorOccurred += new MessageHandler(this.OnError);
 
-            return this.webSocket.낿(this.owner.PublicJWT, cancellationToken, out error);
+            return this.webSocket.Authorize(this.owner.PublicJWT, cancellationToken, out error);
         }
 
         internal virtual void Disconnect()
@@ -138,40 +144,40 @@ namespace 냂
             this.channelSubscriptions.Clear();
             this.symbolSubscriptions.Clear();
 
-            this.webSocket?.낒(new 냂넋(this.OnMessage));
-            this.webSocket?.낒(new 냂냍(this.OnError));
+            this.webSocket?.DataReceived -= new JsonMessageHandler(this.OnMessage);
+            this.webSocket?.ErrorOccurred -= new MessageHandler(this.OnError);
 
-            this.webSocket?.낿();
+            this.webSocket?.Disconnect();
         }
 
-        internal 냂낪[] GetCandles(냂낧 market, DateTime from, DateTime to, 냂낖 resolution, CancellationToken cancellationToken, out string error)
+        internal QuavaBexCandleData[] GetCandles(MarketInfo market, DateTime from, DateTime to, ChartResolution resolution, CancellationToken cancellationToken, out string error)
         {
             using var builder = new QuavaBexPublicRequestBuilder(this.owner.Rest + a.n.날())
-                .낿(a.n.남(), market.Id)
-                .낿(a.n.낺(), from.ToUnixSeconds())
-                .낿(a.n.낚(), to.ToUnixSeconds())
-                .낿(a.n.냸(), (long)resolution);
+                .AddOrUpdateParameter(a.n.남(), market.Id)
+                .AddOrUpdateParameter(a.n.낺(), from.ToUnixSeconds())
+                .AddOrUpdateParameter(a.n.낚(), to.ToUnixSeconds())
+                .AddOrUpdateParameter(a.n.냸(), (long)resolution);
 
-            var response = this.SendPublicRequest<냂낪[]>(builder, cancellationToken, false);
+            var response = this.SendPublicRequest<QuavaBexCandleData[]>(builder, cancellationToken, false);
             error = response.Error;
 
-            return response.Result ?? Array.Empty<냂낪>();
+            return response.Result ?? Array.Empty<QuavaBexCandleData>();
         }
 
-        internal 냂낧[] GetMarkets(CancellationToken cancellationToken, out string error)
+        internal MarketInfo[] GetMarkets(CancellationToken cancellationToken, out string error)
         {
             using var builder = new QuavaBexPublicRequestBuilder(this.owner.Rest + a.n.낸());
-            var response = this.SendPublicRequest<냂낧[]>(builder, cancellationToken);
+            var response = this.SendPublicRequest<MarketInfo[]>(builder, cancellationToken);
             error = response.Error;
 
-            return response.Result ?? Array.Empty<냂낧>();
+            return response.Result ?? Array.Empty<MarketInfo>();
         }
 
-        internal 냂냓[] GetTrades(냂낧 market, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
+        internal QuavaBexTrade[] GetTrades(MarketInfo market, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
         {
             const int limit = 1000;
             var offset = 0;
-            var result = new List<냂냓>();
+            var result = new List<QuavaBexTrade>();
             var continueProcessing = true;
 
             error = default;
@@ -212,50 +218,50 @@ namespace 냂
             return result.ToArray();
         }
 
-        internal 냂냓[] GetTrades(냂낧 market, Int32 offset, Int32 limit, CancellationToken cancellationToken, out string error)
+        internal QuavaBexTrade[] GetTrades(MarketInfo market, Int32 offset, Int32 limit, CancellationToken cancellationToken, out string error)
         {
             using var builder = new QuavaBexPublicRequestBuilder($"{this.owner.Rest}{a.n.낦()}")
-                .낿(a.n.남(), market.Id)
-                .낿(a.n.낽(), offset)
-                .낿(a.n.냵(), limit);
+                .AddOrUpdateParameter(a.n.남(), market.Id)
+                .AddOrUpdateParameter(a.n.낽(), offset)
+                .AddOrUpdateParameter(a.n.냵(), limit);
 
-            var response = this.SendPublicRequest<냂냓[]>(builder, cancellationToken);
+            var response = this.SendPublicRequest<QuavaBexTrade[]>(builder, cancellationToken);
             error = response.Error;
 
-            return response.Result ?? Array.Empty<냂냓>();
+            return response.Result ?? Array.Empty<QuavaBexTrade>();
         }
 
-        internal void SubscribeQuotes(냂낧 market, CancellationToken cancellationToken)
+        internal void SubscribeQuotes(MarketInfo market, CancellationToken cancellationToken)
         {
-            this.UpdateSubscription(market, 냂넃.냽나, true, cancellationToken);
+            this.UpdateSubscription(market, QuavaBexSubscriptionType.Quotes, true, cancellationToken);
         }
 
-        internal void UnsubscribeQuotes(냂낧 market, CancellationToken cancellationToken)
+        internal void UnsubscribeQuotes(MarketInfo market, CancellationToken cancellationToken)
         {
-            this.UpdateSubscription(market, 냂넃.냽나, false, cancellationToken);
+            this.UpdateSubscription(market, QuavaBexSubscriptionType.Quotes, false, cancellationToken);
         }
 
-        internal void SubscribeOrderBook(냂낧 market, CancellationToken cancellationToken)
+        internal void SubscribeOrderBook(MarketInfo market, CancellationToken cancellationToken)
         {
-            this.UpdateSubscription(market, 냂넃.냽냅, true, cancellationToken);
+            this.UpdateSubscription(market, QuavaBexSubscriptionType.OrderBook, true, cancellationToken);
         }
 
-        internal void UnsubscribeOrderBook(냂낧 market, CancellationToken cancellationToken)
+        internal void UnsubscribeOrderBook(MarketInfo market, CancellationToken cancellationToken)
         {
-            this.UpdateSubscription(market, 냂넃.냽냅, false, cancellationToken);
+            this.UpdateSubscription(market, QuavaBexSubscriptionType.OrderBook, false, cancellationToken);
         }
 
-        internal void SubscribeTrades(냂낧 market, CancellationToken cancellationToken)
+        internal void SubscribeTrades(MarketInfo market, CancellationToken cancellationToken)
         {
-            this.UpdateSubscription(market, 냂넃.냽넍, true, cancellationToken);
+            this.UpdateSubscription(market, QuavaBexSubscriptionType.Trades, true, cancellationToken);
         }
 
-        internal void UnsubscribeTrades(냂낧 market, CancellationToken cancellationToken)
+        internal void UnsubscribeTrades(MarketInfo market, CancellationToken cancellationToken)
         {
-            this.UpdateSubscription(market, 냂넃.냽넍, false, cancellationToken);
+            this.UpdateSubscription(market, QuavaBexSubscriptionType.Trades, false, cancellationToken);
         }
 
-        private void UpdateSubscription(냂낧 market, 냂넃 type, bool subscribe, CancellationToken cancellationToken, bool isInner = false)
+        private void UpdateSubscription(MarketInfo market, QuavaBexSubscriptionType type, bool subscribe, CancellationToken cancellationToken, bool isInner = false)
         {
             var suffix = GetChannelName(type, market);
 
@@ -270,12 +276,12 @@ namespace 냂
             if (subscribe)
             {
                 if (!this.symbolSubscriptions.TryGetValue(market, out var symbol))
-                    this.symbolSubscriptions[market] = symbol = new 냂냾(market);
+                    this.symbolSubscriptions[market] = symbol = new QuavaBexSymbolSubscription(market);
 
                 // A channel counts as newly subscribed only when the symbol did not already hold
                 // it, so a second subscriber to the same channel sends nothing over the socket.
-                isInnerSubscribed = !symbol.낿(subscriptionChannel);
-                symbol.낿(type, subscriptionChannel, isInner);
+                isInnerSubscribed = !symbol.HasChannel(subscriptionChannel);
+                symbol.AddSubscription(type, subscriptionChannel, isInner);
 
                 // The quote-type channel also needs the inner market-data channel; it is requested
                 // only while the symbol has no inner subscription yet.
@@ -289,9 +295,9 @@ namespace 냂
                 if (!this.symbolSubscriptions.TryGetValue(market, out var symbol))
                     return;
 
-                symbol.낒(type, subscriptionChannel, isInner);
+                symbol.RemoveSubscription(type, subscriptionChannel, isInner);
 
-                isInnerSubscribed = !symbol.낿(subscriptionChannel);
+                isInnerSubscribed = !symbol.HasChannel(subscriptionChannel);
                 // On unsubscribe the inner channel is released only when no main subscription is
                 // left but an inner one still is.
                 upperSubscribeRequired = !symbol.HasMainSubscriptions && symbol.HasInnerSubscriptions;
@@ -312,33 +318,33 @@ namespace 냂
             {
                 // The same channel object fills either the Subscribe or the Unsubscribe field of
                 // the outgoing message.
-                var unsubscribe = new 낤.낤낭()
+                var unsubscribe = new ChannelPayload()
                 {
                     Channel = subscriptionChannel
                 };
 
                 if (subscribe)
-                    this.webSocket.낿(new 낤.낤낒()
+                    this.webSocket.Subscribe(new SubscriptionRequest()
                     {
                         Subscribe = unsubscribe
                     }, suffix, CancellationToken.None);
                 else
-                    this.webSocket.낿(new 낤.낤낒()
+                    this.webSocket.Subscribe(new SubscriptionRequest()
                     {
                         Unsubscribe = unsubscribe
                     }, suffix, CancellationToken.None);
             }
 
             if (upperSubscribeRequired)
-                this.UpdateSubscription(market, 냂넃.냽낞, subscribe, cancellationToken, true);
+                this.UpdateSubscription(market, QuavaBexSubscriptionType.MarketInfo, subscribe, cancellationToken, true);
         }
 
-        private static string GetChannelName(냂넃 type, 냂낧 market) => type switch
+        private static string GetChannelName(QuavaBexSubscriptionType type, MarketInfo market) => type switch
         {
-            냂넃.냽나 => a.n.냚(),
-            냂넃.냽넍 => a.n.냇(),
-            냂넃.냽냅 => a.n.넁(),
-            냂넃.냽낞 => a.n.냚(),
+            QuavaBexSubscriptionType.Quotes => a.n.냚(),
+            QuavaBexSubscriptionType.Trades => a.n.냇(),
+            QuavaBexSubscriptionType.OrderBook => a.n.넁(),
+            QuavaBexSubscriptionType.MarketInfo => a.n.냚(),
             _ => null
         };
 
@@ -356,7 +362,7 @@ namespace 냂
                 if (isSnapshot || this.quoteHandlers == null)
                     return;
 
-                var data = JsonSerializer.Deserialize<냂냺<냂냓[]>>(message, this.jsonOptions)?.Data;
+                var data = JsonSerializer.Deserialize<PublicationData<QuavaBexTrade[]>>(message, this.jsonOptions)?.Data;
                 if (data == null)
                     return;
 
@@ -370,7 +376,7 @@ namespace 냂
             {
                 // The snapshot for this channel is raised as market info, while later updates are
                 // raised as open interest.
-                var data = JsonSerializer.Deserialize<냂냺<냂냷>>(message, this.jsonOptions)?.Data;
+                var data = JsonSerializer.Deserialize<PublicationData<QuavaBexOrderBook>>(message, this.jsonOptions)?.Data;
                 if (data == null)
                     return;
 
@@ -384,16 +390,16 @@ namespace 냂
 
             if (channelType == a.n.냚())
             {
-                var data = JsonSerializer.Deserialize<냂냺<냂낱>>(message, this.jsonOptions)?.Data;
+                var data = JsonSerializer.Deserialize<PublicationData<QuavaBexTicker>>(message, this.jsonOptions)?.Data;
                 if (data == null)
                     return;
 
                 // A last-quote event is raised only for non-snapshot updates, when quotes are
                 // subscribed and the symbol reports the data as a change.
-                if (!isSnapshot && symbol.낿(냂넃.냽나) && symbol.낿(data))
+                if (!isSnapshot && symbol.HasSubscription(QuavaBexSubscriptionType.Quotes) && symbol.UpdateQuote(data))
                     this.lastQuoteHandlers?.Invoke(symbol.Symbol, symbol.LastQuote);
 
-                if (symbol.낒(data))
+                if (symbol.UpdateMarketInfo(data))
                     this.lastMarketInfoHandlers?.Invoke(symbol.Symbol, symbol.LastMarketInfo, isSnapshot);
             }
         }
@@ -403,9 +409,9 @@ namespace 냂
             this.errorHandlers?.Invoke(message);
         }
 
-        protected 냂냑<T> SendPublicRequest<T>(QuavaBexPublicRequestBuilder builder, CancellationToken cancellationToken, bool isApiCall = true)
+        protected ApiResponse<T> SendPublicRequest<T>(QuavaBexPublicRequestBuilder builder, CancellationToken cancellationToken, bool isApiCall = true)
         {
-            return this.SendHttpRequest<냂냑<T>>(() =>
+            return this.SendHttpRequest<ApiResponse<T>>(() =>
             {
                 // Blocks on the async call; only the headers are awaited here and the body is read
                 // later in SendHttpRequest.
@@ -413,7 +419,7 @@ namespace 냂
             }, cancellationToken, isApiCall);
         }
 
-        protected T SendHttpRequest<T>(Func<HttpResponseMessage> request, CancellationToken cancellationToken, bool isApiCall = true) where T : 냂냰, new()
+        protected T SendHttpRequest<T>(Func<HttpResponseMessage> request, CancellationToken cancellationToken, bool isApiCall = true) where T : ApiResponse, new()
         {
             try
             {
@@ -446,7 +452,7 @@ namespace 냂
             }
         }
 
-        protected T SendStreamRequest<T>(IStreamConnectionManager connectionManager, StreamConnectionKey connectionKey, 냂낛 request, CancellationToken cancellationToken) where T : 냂낳, new()
+        protected T SendStreamRequest<T>(IStreamConnectionManager connectionManager, StreamConnectionKey connectionKey, WsRequest request, CancellationToken cancellationToken) where T : WsResponseBase, new()
         {
             try
             {
