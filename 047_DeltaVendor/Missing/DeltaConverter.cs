@@ -3,13 +3,13 @@ using TradingPlatform.BusinessLayer;
 namespace 냶;
 
 /// <summary>Conversions between the exchange's values and the platform's (times, sides, periods, price kinds, symbol kinds).</summary>
-internal static class 냶넁
+internal static class DeltaConverter
 {
     /// <summary>The exchange's timestamps are microseconds since the Unix epoch (UTC).</summary>
-    internal static DateTime 낿(long microseconds) => DeltaVendor.Common.TimeHelper.FromTimestamp(microseconds);
+    internal static DateTime FromTimestamp(long microseconds) => DeltaVendor.Common.TimeHelper.FromTimestamp(microseconds);
 
     /// <summary>The side that took liquidity in a public trade.</summary>
-    internal static AggressorFlag 낿(DeltaVendor.Common.TradeSide side) => side switch
+    internal static AggressorFlag ToAggressorFlag(DeltaVendor.Common.TradeSide side) => side switch
     {
         DeltaVendor.Common.TradeSide.Buy => AggressorFlag.Buy,
         DeltaVendor.Common.TradeSide.Sell => AggressorFlag.Sell,
@@ -17,15 +17,15 @@ internal static class 냶넁
     };
 
     /// <summary>The candle resolution of a period: its length in whole minutes (the resolution's values are minute counts).</summary>
-    internal static DeltaResolution 낿(Period period) => (DeltaResolution)(int)(period.Ticks / TimeSpan.TicksPerMinute);
+    internal static DeltaResolution ToResolution(Period period) => (DeltaResolution)(int)(period.Ticks / TimeSpan.TicksPerMinute);
 
-    internal static DeltaCandleSource 낿(HistoryType historyType) => historyType switch
+    internal static DeltaCandleSource ToCandleSource(HistoryType historyType) => historyType switch
     {
         HistoryType.Mark => DeltaCandleSource.Mark,
         _ => DeltaCandleSource.Trades
     };
 
-    internal static SymbolType 낿(DeltaSymbolType symbolType) => symbolType switch
+    internal static SymbolType ToSymbolType(DeltaSymbolType symbolType) => symbolType switch
     {
         DeltaSymbolType.Swap => SymbolType.Swap,
         DeltaSymbolType.Futures => SymbolType.Futures,

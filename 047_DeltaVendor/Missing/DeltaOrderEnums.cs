@@ -5,29 +5,29 @@ namespace 냶;
 // The order fields of the exchange as the order models and requests name them (wire values in EnumMember).
 
 /// <summary>Order type.</summary>
-internal enum 냶냿
+internal enum DeltaOrderType
 {
-    [EnumMember(Value = "limit_order")] 넁냼,
-    [EnumMember(Value = "market_order")] 넁넄,
+    [EnumMember(Value = "limit_order")] LimitOrder,
+    [EnumMember(Value = "market_order")] MarketOrder,
 }
 
 /// <summary>Stop order type: none, stop loss (also a plain stop) or take profit.</summary>
-internal enum 냶낫
+internal enum DeltaStopOrderKind
 {
     None,
-    [EnumMember(Value = "stop_loss_order")] 넁냴,
-    [EnumMember(Value = "take_profit_order")] 넁냖,
+    [EnumMember(Value = "stop_loss_order")] StopLoss,
+    [EnumMember(Value = "take_profit_order")] TakeProfit,
 }
 
 /// <summary>Order side (a position's side follows the sign of its size).</summary>
-internal enum 냶냩
+internal enum DeltaSide
 {
-    [EnumMember(Value = "buy")] 넁넎,
-    [EnumMember(Value = "sell")] 넁냤,
+    [EnumMember(Value = "buy")] Buy,
+    [EnumMember(Value = "sell")] Sell,
 }
 
 /// <summary>Time in force.</summary>
-internal enum 냶넊
+internal enum DeltaTimeInForce
 {
     [EnumMember(Value = "gtc")] Gtc,
     [EnumMember(Value = "ioc")] Ioc,
@@ -35,7 +35,7 @@ internal enum 냶넊
 }
 
 /// <summary>Order state.</summary>
-internal enum 냶냗
+internal enum DeltaOrderState
 {
     [EnumMember(Value = "open")] Open,
     [EnumMember(Value = "pending")] Pending,
@@ -44,17 +44,17 @@ internal enum 냶냗
 }
 
 /// <summary>Reads the order fields from the exchange's texts (their EnumMember values); an unknown text gives the first member.</summary>
-internal static class 냶낓
+internal static class DeltaOrderFieldParser
 {
-    internal static 냶냗 낿(string text) => Parse<냶냗>(text);
+    internal static DeltaOrderState ToOrderState(string text) => Parse<DeltaOrderState>(text);
 
-    internal static 냶냿 낒(string text) => Parse<냶냿>(text);
+    internal static DeltaOrderType ToOrderType(string text) => Parse<DeltaOrderType>(text);
 
-    internal static 냶냩 낭(string text) => Parse<냶냩>(text);
+    internal static DeltaSide ToSide(string text) => Parse<DeltaSide>(text);
 
-    internal static 냶낫 넌(string text) => Parse<냶낫>(text);
+    internal static DeltaStopOrderKind ToStopOrderKind(string text) => Parse<DeltaStopOrderKind>(text);
 
-    internal static 냶넊 냶(string text) => Parse<냶넊>(text);
+    internal static DeltaTimeInForce ToTimeInForce(string text) => Parse<DeltaTimeInForce>(text);
 
     private static T Parse<T>(string text) where T : struct, Enum
     {

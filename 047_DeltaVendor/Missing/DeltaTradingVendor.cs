@@ -82,10 +82,10 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
 
     public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters parameters)
     {
-        if (!this.dataCache.TryGetAnySymbol(parameters.SymbolId, out 냶냙 symbol))
+        if (!this.dataCache.TryGetAnySymbol(parameters.SymbolId, out IDeltaSymbol symbol))
             return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown symbol {parameters.SymbolId}");
 
-        var side = parameters.Side == Side.Buy ? 냶냩.넁넎 : 냶냩.넁냤;
+        var side = parameters.Side == Side.Buy ? DeltaSide.Buy : DeltaSide.Sell;
         var tif = ToDelta(parameters.TimeInForce);
         DeltaPlaceOrderRequest request = parameters.OrderTypeId switch
         {
@@ -115,7 +115,7 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
 
     public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
     {
-        if (!this.dataCache.TryGetAnySymbol(parameters.SymbolId ?? parameters.Order?.Symbol?.Id, out 냶냙 symbol))
+        if (!this.dataCache.TryGetAnySymbol(parameters.SymbolId ?? parameters.Order?.Symbol?.Id, out IDeltaSymbol symbol))
             return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown symbol {parameters.SymbolId}");
 
         var request = new OrderModifyRequest(symbol, parameters.OrderId ?? parameters.Order?.Id) { Size = parameters.Quantity };
@@ -134,7 +134,7 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
 
     public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
     {
-        if (!this.dataCache.TryGetAnySymbol(parameters.Order?.Symbol?.Id, out 냶냙 symbol))
+        if (!this.dataCache.TryGetAnySymbol(parameters.Order?.Symbol?.Id, out IDeltaSymbol symbol))
             return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown order {parameters.OrderId}");
 
         var order = this.client.CancelOrder(new OrderCancelRequest(symbol, parameters.OrderId), parameters.CancellationToken, out var error);
@@ -149,11 +149,11 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
     public override TradingOperationResult ClosePosition(ClosePositionRequestParameters parameters)
     {
         var position = parameters.Position;
-        if (position == null || !this.dataCache.TryGetAnySymbol(position.Symbol?.Id, out 냶냙 symbol))
+        if (position == null || !this.dataCache.TryGetAnySymbol(position.Symbol?.Id, out IDeltaSymbol symbol))
             return TradingOperationResult.CreateError(parameters.RequestId, $"Unknown position {parameters.PositionId}");
 
         var quantity = double.IsNaN(parameters.CloseQuantity) ? position.Quantity : parameters.CloseQuantity;
-        var request = DeltaPlaceOrderRequest.CreateMarket(symbol, quantity, position.Side == Side.Buy ? 냶냩.넁냤 : 냶냩.넁넎);
+        var request = DeltaPlaceOrderRequest.CreateMarket(symbol, quantity, position.Side == Side.Buy ? DeltaSide.Sell : DeltaSide.Buy);
         request.ReduceOnly = true;
 
         var order = this.client.PlaceOrder(request, parameters.CancellationToken, out var error);
@@ -173,7 +173,7 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
         SymbolId = fill.ProductId,
         AccountId = this.accountId,
         OrderId = fill.OrderId,
-        Side = fill.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
+        Side = fill.Side == DeltaSide.Buy ? Side.Buy : Side.Sell,
         Price = fill.Price ?? double.NaN,
         Quantity = fill.Size ?? 0,
         DateTime = fill.Time,
@@ -220,28 +220,28 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
 
     private MessageOpenOrder ToMessage(DeltaOrder order)
     {
-        if (!this.dataCache.TryGetAnySymbol(order.ProductId, out 냶냙 symbol))
+        if (!this.dataCache.TryGetAnySymbol(order.ProductId, out IDeltaSymbol symbol))
             return null;
 
-        var stop = order.StopOrderType != 냶낫.None;
-        var limit = order.OrderType == 냶냿.넁냼;
+        var stop = order.StopOrderType != DeltaStopOrderKind.None;
+        var limit = order.OrderType == DeltaOrderType.LimitOrder;
         var filled = (order.Size ?? 0) - (order.UnfilledSize ?? 0);
         return new MessageOpenOrder(symbol.Id)
         {
             OrderId = order.Id,
             AccountId = this.accountId,
             OrderTypeId = stop ? (limit ? OrderType.StopLimit : OrderType.Stop) : (limit ? OrderType.Limit : OrderType.Market),
-            Side = order.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
+            Side = order.Side == DeltaSide.Buy ? Side.Buy : Side.Sell,
             Price = order.LimitPrice ?? double.NaN,
             TriggerPrice = order.StopPrice ?? double.NaN,
             TotalQuantity = order.Size ?? 0,
             FilledQuantity = filled,
             AverageFillPrice = order.AverageFillPrice ?? double.NaN,
-            TimeInForce = order.TIF switch { 냶넊.Ioc => TimeInForce.IOC, 냶넊.Fok => TimeInForce.FOK, _ => TimeInForce.GTC },
+            TimeInForce = order.TIF switch { DeltaTimeInForce.Ioc => TimeInForce.IOC, DeltaTimeInForce.Fok => TimeInForce.FOK, _ => TimeInForce.GTC },
             Status = order.State switch
             {
-                냶냗.Closed => OrderStatus.Filled,
-                냶냗.Cancelled => OrderStatus.Cancelled,
+                DeltaOrderState.Closed => OrderStatus.Filled,
+                DeltaOrderState.Cancelled => OrderStatus.Cancelled,
                 _ => filled > 0 ? OrderStatus.PartiallyFilled : OrderStatus.Opened
             },
             OriginalStatus = order.StateText,
@@ -254,17 +254,17 @@ internal class DeltaTradingVendor : DeltaMarketDataVendor
     {
         PositionId = position.Id,
         AccountId = this.accountId,
-        Side = position.Side == 냶냩.넁넎 ? Side.Buy : Side.Sell,
+        Side = position.Side == DeltaSide.Buy ? Side.Buy : Side.Sell,
         Quantity = Math.Abs(position.Size ?? 0),
         OpenPrice = position.EntryPrice ?? double.NaN,
         OpenTime = position.OpenTime,
         LiquidationPrice = position.LiquidationPrice ?? double.NaN
     };
 
-    private static 냶넊 ToDelta(TimeInForce timeInForce) => timeInForce switch
+    private static DeltaTimeInForce ToDelta(TimeInForce timeInForce) => timeInForce switch
     {
-        TimeInForce.IOC => 냶넊.Ioc,
-        TimeInForce.FOK => 냶넊.Fok,
-        _ => 냶넊.Gtc
+        TimeInForce.IOC => DeltaTimeInForce.Ioc,
+        TimeInForce.FOK => DeltaTimeInForce.Fok,
+        _ => DeltaTimeInForce.Gtc
     };
 }

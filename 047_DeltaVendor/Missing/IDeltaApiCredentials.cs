@@ -1,7 +1,7 @@
 namespace 냶;
 
 /// <summary>The user's API key and secret for the keyed (trading) connection.</summary>
-internal interface 냶낮
+internal interface IDeltaApiCredentials
 {
     string ApiKey { get; }
     string SecretKey { get; }

@@ -1,7 +1,7 @@
 namespace 냶;
 
 /// <summary>The exchange's REST and WebSocket base addresses a connection uses, its environment and its name.</summary>
-internal interface 냶낾
+internal interface IDeltaConnectionEndpoints
 {
     string Rest { get; }
     string Ws { get; }

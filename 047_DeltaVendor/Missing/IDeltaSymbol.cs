@@ -6,7 +6,7 @@ namespace 냶;
 /// A symbol of the exchange as the vendor caches and streams it: a tradable product (ProductInfo) or an index
 /// (DeltaIndex). The Has* flags say which market-data streams apply to it.
 /// </summary>
-internal interface 냶냙
+internal interface IDeltaSymbol
 {
     DeltaIdentifier Id { get; }
     string SymbolName { get; }

@@ -1,6 +1,6 @@
 namespace DeltaVendor.API.Common;
 
-/// <summary>A symbol the vendor caches and streams (products and indexes); its members are those of 냶.냶냙.</summary>
-internal interface IVendorSymbol : 냶.냶냙
+/// <summary>A symbol the vendor caches and streams (products and indexes); its members are those of 냶.IDeltaSymbol.</summary>
+internal interface IVendorSymbol : 냶.IDeltaSymbol
 {
 }

@@ -26,7 +26,7 @@ namespace DeltaVendor
         /// <summary>
         /// Derived again from OrderTypeText on every read, so it always reflects the current text.
         /// </summary>
-        public 냶냿 OrderType => 냶낓.낒(OrderTypeText);
+        public DeltaOrderType OrderType => DeltaOrderFieldParser.ToOrderType(OrderTypeText);
 
         [JsonPropertyName("stop_order_type")]
         public string StopOrderTypeText;
@@ -34,7 +34,7 @@ namespace DeltaVendor
         /// Derived again from StopOrderTypeText on every read; IsStopLoss and IsTakeProfit depend
         /// on it.
         /// </summary>
-        public 냶낫 StopOrderType => 냶낓.넌(StopOrderTypeText);
+        public DeltaStopOrderKind StopOrderType => DeltaOrderFieldParser.ToStopOrderKind(StopOrderTypeText);
 
         [JsonPropertyName("limit_price")]
         public double? LimitPrice { get; set; }
@@ -71,11 +71,11 @@ namespace DeltaVendor
         /// <summary>
         /// Derived again from StateText on every read, so changing the text changes the state.
         /// </summary>
-        public 냶냗 State => 냶낓.낿(StateText);
+        public DeltaOrderState State => DeltaOrderFieldParser.ToOrderState(StateText);
 
         [JsonPropertyName("side")]
         public string SideText;
-        public 냶냩 Side => 냶낓.낭(SideText);
+        public DeltaSide Side => DeltaOrderFieldParser.ToSide(SideText);
 
         [JsonPropertyName("product_id")]
         public DeltaIdentifier ProductId { get; set; }
@@ -88,7 +88,7 @@ namespace DeltaVendor
 
         [JsonPropertyName("time_in_force")]
         public string TimeInForceText;
-        public 냶넊 TIF => 냶낓.냶(TimeInForceText);
+        public DeltaTimeInForce TIF => DeltaOrderFieldParser.ToTimeInForce(TimeInForceText);
 
         [JsonPropertyName("created_at")]
         public DateTime CreateAt { get; set; }
@@ -99,9 +99,9 @@ namespace DeltaVendor
         /// <summary>
         /// A stop order type alone does not count; the bracket flag must also be set.
         /// </summary>
-        public bool IsStopLoss => IsBracketOrder && StopOrderType == 냶낫.넁냴;
+        public bool IsStopLoss => IsBracketOrder && StopOrderType == DeltaStopOrderKind.StopLoss;
 
-        public bool IsTakeProfit => IsBracketOrder && StopOrderType == 냶낫.넁냖;
+        public bool IsTakeProfit => IsBracketOrder && StopOrderType == DeltaStopOrderKind.TakeProfit;
 
         /// <summary>
         /// Any non-null trail amount counts as trailing, zero included.

@@ -23,7 +23,7 @@ namespace DeltaVendor
         [JsonPropertyName("timestamp")]
         public long Timestamp;
 
-        public DateTime Time => 냶넁.낿(Timestamp);
+        public DateTime Time => DeltaConverter.FromTimestamp(Timestamp);
 
         /// <summary>
         /// Exact, case-sensitive match; a null or other action is treated as not a snapshot.

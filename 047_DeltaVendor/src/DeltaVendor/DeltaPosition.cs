@@ -45,7 +45,7 @@ namespace DeltaVendor
             {
                 if (Timestamp.HasValue == true)
                 {
-                    return 냶넁.낿(Timestamp.Value);
+                    return DeltaConverter.FromTimestamp(Timestamp.Value);
                 }
                 else
                 {
@@ -66,7 +66,7 @@ namespace DeltaVendor
         /// <summary>
         /// A null or zero Size falls to the second side, as does any negative size.
         /// </summary>
-        public 냶냩 Side => Size > 0 ? 냶냩.넁넎 : 냶냩.넁냤;
+        public DeltaSide Side => Size > 0 ? DeltaSide.Buy : DeltaSide.Sell;
 
         /// <summary>
         /// Merges a partial update: null fields in entry mean "not sent" and leave the current

@@ -104,7 +104,7 @@ internal sealed class DeltaFill
     /// <summary>
     /// Side is parsed from RawSide on every read and is not serialized itself.
     /// </summary>
-    public 냶냩 Side => 냶낓.낭(RawSide);
+    public DeltaSide Side => DeltaOrderFieldParser.ToSide(RawSide);
 
     [JsonPropertyName("created_at")]
     public DateTime Time

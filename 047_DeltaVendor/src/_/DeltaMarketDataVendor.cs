@@ -69,19 +69,19 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 	{
 		if (connection != null)
 		{
-			connection.TradeReceived += new 냶낵(OnMarketData);
+			connection.TradeReceived += new DeltaTradeHandler(OnMarketData);
 
-			connection.QuoteReceived += new 냶났(OnMarketData);
+			connection.QuoteReceived += new DeltaQuoteHandler(OnMarketData);
 
-			connection.MarkPriceReceived += new 냶낡(OnMarketData);
+			connection.MarkPriceReceived += new DeltaMarkPriceHandler(OnMarketData);
 
-			connection.SpotPriceReceived += new 냶낲(OnMarketData);
+			connection.SpotPriceReceived += new DeltaSpotPriceHandler(OnMarketData);
 
-			connection.TickerReceived += new 냶낕(OnMarketData);
+			connection.TickerReceived += new DeltaTickerHandler(OnMarketData);
 
-			connection.OrderBookSnapshotReceived += new 냶낢(OnL2OB);
+			connection.OrderBookSnapshotReceived += new DeltaOrderBookHandler(OnL2OB);
 
-			connection.OrderBookUpdateReceived += new 냶낢(OnL2OB_D);
+			connection.OrderBookUpdateReceived += new DeltaOrderBookHandler(OnL2OB_D);
 		}
 
 		base.OnConnected(token);
@@ -93,19 +93,19 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 		{
 			// A new delegate compares equal to the one added in OnConnected, because delegate
 			// equality uses the target and method. That lets the same handler be removed here.
-			connection.TradeReceived -= new 냶낵(OnMarketData);
+			connection.TradeReceived -= new DeltaTradeHandler(OnMarketData);
 
-			connection.QuoteReceived -= new 냶났(OnMarketData);
+			connection.QuoteReceived -= new DeltaQuoteHandler(OnMarketData);
 
-			connection.MarkPriceReceived -= new 냶낡(OnMarketData);
+			connection.MarkPriceReceived -= new DeltaMarkPriceHandler(OnMarketData);
 
-			connection.SpotPriceReceived -= new 냶낲(OnMarketData);
+			connection.SpotPriceReceived -= new DeltaSpotPriceHandler(OnMarketData);
 
-			connection.TickerReceived -= new 냶낕(OnMarketData);
+			connection.TickerReceived -= new DeltaTickerHandler(OnMarketData);
 
-			connection.OrderBookSnapshotReceived -= new 냶낢(OnL2OB);
+			connection.OrderBookSnapshotReceived -= new DeltaOrderBookHandler(OnL2OB);
 
-			connection.OrderBookUpdateReceived -= new 냶낢(OnL2OB_D);
+			connection.OrderBookUpdateReceived -= new DeltaOrderBookHandler(OnL2OB_D);
 
 			connection.Disconnect();
 		}
@@ -317,7 +317,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 	{
 		var historyItems = new List<IHistoryItem>();
 
-		if (!(dataCache.TryGetAnySymbol(requestParameters.SymbolId, out 냶냙 symbol)))
+		if (!(dataCache.TryGetAnySymbol(requestParameters.SymbolId, out IDeltaSymbol symbol)))
 			return historyItems;
 
 		switch (requestParameters.Aggregation)
@@ -365,7 +365,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 					{
 						Price = trade.Price.GetValueOrDefault(),
 						Volume = trade.Size,
-						AggressorFlag = 냶넁.낿(trade.Side),
+						AggressorFlag = DeltaConverter.ToAggressorFlag(trade.Side),
 						TicksLeft = tradeTime.Ticks,
 					});
 
@@ -376,8 +376,8 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 			}
 			case HistoryAggregationTime aggregationTime:
 			{
-				var period = 냶넁.낿(aggregationTime.Period);
-				var tradeType = 냶넁.낿(aggregationTime.HistoryType);
+				var period = DeltaConverter.ToResolution(aggregationTime.Period);
+				var tradeType = DeltaConverter.ToCandleSource(aggregationTime.HistoryType);
 
 				// Mark candles are not served for these two symbol types, and an empty list is
 				// returned for them.
@@ -498,7 +498,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 
 	public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
 	{
-		if (!(dataCache.TryGetAnySymbol(parameters.SymbolId, out 냶냙 symbol)))
+		if (!(dataCache.TryGetAnySymbol(parameters.SymbolId, out IDeltaSymbol symbol)))
 			return;
 
 		switch (parameters.SubscribeType)
@@ -549,7 +549,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 
 	public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
 	{
-		if (!(dataCache.TryGetAnySymbol(parameters.SymbolId, out 냶냙 symbol)))
+		if (!(dataCache.TryGetAnySymbol(parameters.SymbolId, out IDeltaSymbol symbol)))
 			return;
 
 		switch (parameters.SubscribeType)
@@ -596,26 +596,26 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 		}
 	}
 
-	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.Trade last)
+	private void OnMarketData(IDeltaSymbol symbol, DeltaVendor.Common.Trade last)
 	{
 		base.PushMessage(new Last(symbol.Id, last.Price.GetValueOrDefault(), last.Size, last.Time)
 		{
-			AggressorFlag = 냶넁.낿(last.Side),
+			AggressorFlag = DeltaConverter.ToAggressorFlag(last.Side),
 		});
 	}
 
-	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.QuoteUpdate quote)
+	private void OnMarketData(IDeltaSymbol symbol, DeltaVendor.Common.QuoteUpdate quote)
 	{
 		base.PushMessage(new Quote(symbol.Id, quote.Bid, quote.BidQty, quote.Ask, quote.AskQty, quote.Time));
 	}
 
-	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.PriceUpdate mark)
+	private void OnMarketData(IDeltaSymbol symbol, DeltaVendor.Common.PriceUpdate mark)
 	{
 		// The second value is passed as NaN because the mark message carries only one price.
 		base.PushMessage(new Mark(symbol.Id, mark.Time, mark.Price, double.NaN));
 	}
 
-	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.PriceValue tick)
+	private void OnMarketData(IDeltaSymbol symbol, DeltaVendor.Common.PriceValue tick)
 	{
 		// No time comes with this tick, so the receive time is used, with a size of 0.
 		base.PushMessage(new Last(symbol.Id, tick.Price, 0, Core.Instance.TimeUtils.DateTimeUtcNow));
@@ -625,7 +625,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 	/// Last, size, mark and quote fields are applied only on the first ticker message. Later
 	/// messages update only the daily statistics.
 	/// </summary>
-	private void OnMarketData(냶냙 symbol, DeltaVendor.Common.Ticker ticker, bool isStartData)
+	private void OnMarketData(IDeltaSymbol symbol, DeltaVendor.Common.Ticker ticker, bool isStartData)
 	{
 		var bar = new DayBar(symbol.Id, ticker.Time);
 
@@ -707,7 +707,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 	/// <summary>
 	/// Snapshot handler: the whole book is sent as one DOMQuote, asks first and then bids.
 	/// </summary>
-	private void OnL2OB(냶냙 symbol, DeltaVendor.DeltaOrderBookMessage depth)
+	private void OnL2OB(IDeltaSymbol symbol, DeltaVendor.DeltaOrderBookMessage depth)
 	{
 		var message = new DOMQuote(symbol.Id, depth.Time);
 
@@ -724,7 +724,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 	/// Incremental handler: each changed level is pushed as its own Level2Quote, interleaving asks
 	/// and bids by index. Arrays of unequal length are handled by checking each side's bound.
 	/// </summary>
-	private void OnL2OB_D(냶냙 symbol, DeltaVendor.DeltaOrderBookMessage depth)
+	private void OnL2OB_D(IDeltaSymbol symbol, DeltaVendor.DeltaOrderBookMessage depth)
 	{
 		for (int count = Math.Max(depth.Asks.Length, depth.Bids.Length), i = 0; i < count; i++)
 		{
@@ -747,7 +747,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 		var messageSymbol = new MessageSymbol(api_symbol.Id)
 		{
 			Name = api_symbol.FormattedName,
-			SymbolType = 냶넁.낿(api_symbol.SymbolType),
+			SymbolType = DeltaConverter.ToSymbolType(api_symbol.SymbolType),
 			Description = api_symbol.Description,
 
 			HistoryType = HistoryType.Last,
@@ -969,7 +969,7 @@ internal class DeltaMarketDataVendor(DeltaVendor.WebServer.DeltaMarketClient ven
 		return messageAsset != null;
 	}
 
-	private Level2Quote OnDepth(QuotePriceType type, 냶냙 symbol, ref double price, ref double volume, DateTime time)
+	private Level2Quote OnDepth(QuotePriceType type, IDeltaSymbol symbol, ref double price, ref double volume, DateTime time)
 	{
 		// The level id combines the price with a per-side part. An ask and a bid at the same price
 		// get different ids, and a later update at the same price and side replaces the earlier

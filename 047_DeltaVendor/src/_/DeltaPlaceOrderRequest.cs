@@ -8,23 +8,23 @@ namespace 냶;
 /// </summary>
 internal class DeltaPlaceOrderRequest
 {
-	private readonly 냶냙 _symbol;
+	private readonly IDeltaSymbol _symbol;
 
 	private double? _limitPrice;
 
 	private double? _size;
 
-	private 냶냩? _side;
+	private DeltaSide? _side;
 
-	private 냶냿? _orderType;
+	private DeltaOrderType? _orderType;
 
-	private 냶낫? _stopOrderType;
+	private DeltaStopOrderKind? _stopOrderType;
 
 	private double? _stopPrice;
 
 	private double? _trailAmount;
 
-	private 냶넊? _timeInForce;
+	private DeltaTimeInForce? _timeInForce;
 
 	private bool? _isPostOnly;
 
@@ -38,7 +38,7 @@ internal class DeltaPlaceOrderRequest
 
 	private double? _stopLossPrice;
 
-	internal 냶냙 Symbol => _symbol;
+	internal IDeltaSymbol Symbol => _symbol;
 
 	internal double? LimitPrice
 	{
@@ -64,7 +64,7 @@ internal class DeltaPlaceOrderRequest
 		}
 	}
 
-	internal 냶냩? Side
+	internal DeltaSide? Side
 	{
 		get
 		{
@@ -76,7 +76,7 @@ internal class DeltaPlaceOrderRequest
 		}
 	}
 
-	internal 냶냿? OrderType
+	internal DeltaOrderType? OrderType
 	{
 		get
 		{
@@ -88,7 +88,7 @@ internal class DeltaPlaceOrderRequest
 		}
 	}
 
-	internal 냶낫? StopOrderType
+	internal DeltaStopOrderKind? StopOrderType
 	{
 		get
 		{
@@ -124,7 +124,7 @@ internal class DeltaPlaceOrderRequest
 		}
 	}
 
-	internal 냶넊? TimeInForce
+	internal DeltaTimeInForce? TimeInForce
 	{
 		get
 		{
@@ -208,7 +208,7 @@ internal class DeltaPlaceOrderRequest
 		}
 	}
 
-	public DeltaPlaceOrderRequest(냶냙 symbol)
+	public DeltaPlaceOrderRequest(IDeltaSymbol symbol)
 	{
 		_symbol = symbol;
 	}
@@ -216,26 +216,26 @@ internal class DeltaPlaceOrderRequest
 	/// <summary>
 	/// Market order: no limit price and no time-in-force are set, so both stay null.
 	/// </summary>
-	internal static DeltaPlaceOrderRequest CreateMarket(냶냙 symbol, double size, 냶냩 side)
+	internal static DeltaPlaceOrderRequest CreateMarket(IDeltaSymbol symbol, double size, DeltaSide side)
 	{
 		return new DeltaPlaceOrderRequest(symbol)
 		{
 			Side = side,
 			Size = size,
-			OrderType = 냶냿.넁넄
+			OrderType = DeltaOrderType.MarketOrder
 		};
 	}
 
 	/// <summary>
 	/// Limit order: the limit price and time-in-force are both required here.
 	/// </summary>
-	internal static DeltaPlaceOrderRequest CreateLimit(냶냙 symbol, double size, double limitPrice, 냶냩 side, 냶넊 timeInForce)
+	internal static DeltaPlaceOrderRequest CreateLimit(IDeltaSymbol symbol, double size, double limitPrice, DeltaSide side, DeltaTimeInForce timeInForce)
 	{
 		return new DeltaPlaceOrderRequest(symbol)
 		{
 			Side = side,
 			Size = size,
-			OrderType = 냶냿.넁냼,
+			OrderType = DeltaOrderType.LimitOrder,
 			LimitPrice = limitPrice,
 			TimeInForce = timeInForce
 		};
@@ -246,14 +246,14 @@ internal class DeltaPlaceOrderRequest
 	/// price. The result differs from a plain market order only through StopOrderType and
 	/// StopPrice.
 	/// </summary>
-	internal static DeltaPlaceOrderRequest CreateStopMarket(냶냙 symbol, double size, double stopPrice, 냶냩 side, 냶넊 timeInForce)
+	internal static DeltaPlaceOrderRequest CreateStopMarket(IDeltaSymbol symbol, double size, double stopPrice, DeltaSide side, DeltaTimeInForce timeInForce)
 	{
 		return new DeltaPlaceOrderRequest(symbol)
 		{
 			Side = side,
 			Size = size,
-			OrderType = 냶냿.넁넄,
-			StopOrderType = 냶낫.넁냴,
+			OrderType = DeltaOrderType.MarketOrder,
+			StopOrderType = DeltaStopOrderKind.StopLoss,
 			StopPrice = stopPrice,
 			TimeInForce = timeInForce
 		};
@@ -263,14 +263,14 @@ internal class DeltaPlaceOrderRequest
 	/// Stop-limit combines the limit order type with the stop type, so it carries both StopPrice
 	/// (the trigger) and LimitPrice.
 	/// </summary>
-	internal static DeltaPlaceOrderRequest CreateStopLimit(냶냙 symbol, double size, double stopPrice, double limitPrice, 냶냩 side, 냶넊 timeInForce)
+	internal static DeltaPlaceOrderRequest CreateStopLimit(IDeltaSymbol symbol, double size, double stopPrice, double limitPrice, DeltaSide side, DeltaTimeInForce timeInForce)
 	{
 		return new DeltaPlaceOrderRequest(symbol)
 		{
 			Side = side,
 			Size = size,
-			OrderType = 냶냿.넁냼,
-			StopOrderType = 냶낫.넁냴,
+			OrderType = DeltaOrderType.LimitOrder,
+			StopOrderType = DeltaStopOrderKind.StopLoss,
 			StopPrice = stopPrice,
 			LimitPrice = limitPrice,
 			TimeInForce = timeInForce

@@ -20,13 +20,13 @@ namespace 냶
         private readonly HashSet<string> mainSubscriptions;
         private readonly HashSet<string> innerSubscriptions;
 
-        private readonly 냶냙 symbol;
+        private readonly IDeltaSymbol symbol;
 
         #endregion Fields
 
         #region Properties
 
-        public 냶냙 Symbol
+        public IDeltaSymbol Symbol
         {
             get
             {
@@ -96,7 +96,7 @@ namespace 냶
 
         #region Constructors
 
-        public DeltaSymbol(냶냙 vendorSymbol)
+        public DeltaSymbol(IDeltaSymbol vendorSymbol)
         {
             symbol = vendorSymbol;
             mainSubscriptions = new HashSet<string>();

@@ -5,11 +5,11 @@ namespace 냶;
 /// </summary>
 internal class OrderCancelRequest
 {
-    private readonly 냶냙 symbol;
+    private readonly IDeltaSymbol symbol;
     private readonly string orderId;
-    public 냶냙 Symbol => symbol;
+    public IDeltaSymbol Symbol => symbol;
     public string OrderId => orderId;
-    public OrderCancelRequest(냶냙 symbol, string orderId)
+    public OrderCancelRequest(IDeltaSymbol symbol, string orderId)
     {
         this.symbol = symbol;
         this.orderId = orderId;

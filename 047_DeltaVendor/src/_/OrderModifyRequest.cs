@@ -6,19 +6,19 @@ namespace 냶;
 internal class OrderModifyRequest
 {
     private readonly string orderId;
-    private readonly 냶냙 symbol;
+    private readonly IDeltaSymbol symbol;
     private double? limitPrice;
     private double? size;
     private bool? isPostOnly;
     private double? stopPrice;
     internal string OrderId => orderId;
-    internal 냶냙 Symbol => symbol;
+    internal IDeltaSymbol Symbol => symbol;
     internal double? LimitPrice { get => limitPrice; set => limitPrice = value; }
     internal double? Size { get => size; set => size = value; }
     internal bool? IsPostOnly { get => isPostOnly; set => isPostOnly = value; }
     internal double? StopPrice { get => stopPrice; set => stopPrice = value; }
     
-    public OrderModifyRequest(냶냙 symbol, string orderId)
+    public OrderModifyRequest(IDeltaSymbol symbol, string orderId)
     {
         this.orderId = orderId;
         this.symbol = symbol;

@@ -1,10 +1,10 @@
 namespace 냶;
 internal sealed class StopLossTakeProfitRequest
 {
-    private readonly 냶냙 symbol;
+    private readonly IDeltaSymbol symbol;
     private StopLossTakeProfitRequest.TriggerOrder stopLoss;
     private StopLossTakeProfitRequest.TriggerOrder takeProfit;
-    public 냶냙 Symbol => symbol;
+    public IDeltaSymbol Symbol => symbol;
     public StopLossTakeProfitRequest.TriggerOrder StopLoss
     {
         get => stopLoss;
@@ -15,7 +15,7 @@ internal sealed class StopLossTakeProfitRequest
         get => takeProfit;
         private set => takeProfit = value;
     }
-    public StopLossTakeProfitRequest(냶냙 symbol)
+    public StopLossTakeProfitRequest(IDeltaSymbol symbol)
     {
         this.symbol = symbol;
     }
@@ -31,22 +31,22 @@ internal sealed class StopLossTakeProfitRequest
         StopLoss.StopPrice = price;
         // Both stop loss and take profit always use the same order type here; only the price tells
         // them apart.
-        StopLoss.OrderType = 냶냿.넁넄;
+        StopLoss.OrderType = DeltaOrderType.MarketOrder;
     }
     internal void SetTakeProfit(double price)
     {
         TakeProfit ??= new StopLossTakeProfitRequest.TriggerOrder();
 
         TakeProfit.StopPrice = price;
-        TakeProfit.OrderType = 냶냿.넁넄;
+        TakeProfit.OrderType = DeltaOrderType.MarketOrder;
     }
 
     internal class TriggerOrder
     {
-        private 냶냿 orderType;
+        private DeltaOrderType orderType;
         private double stopPrice;
         private double trailAmount;
-        public 냶냿 OrderType { get => orderType; set => orderType = value; }
+        public DeltaOrderType OrderType { get => orderType; set => orderType = value; }
         public double StopPrice { get => stopPrice; set => stopPrice = value; }
         public double TrailAmount { get => trailAmount; set => trailAmount = value; }
     }

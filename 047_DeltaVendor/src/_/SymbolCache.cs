@@ -100,7 +100,7 @@ internal class SymbolCache : IDisposable
     /// <summary>
     /// Tradable symbols take precedence over indices that share the same Id.
     /// </summary>
-    internal bool TryGetAnySymbol(string id, out 냶냙 symbol)
+    internal bool TryGetAnySymbol(string id, out IDeltaSymbol symbol)
     {
         if (TryGetSymbol(id, out DeltaVendor.API.Products.ProductInfo tradableSymbol))
         {
@@ -115,7 +115,7 @@ internal class SymbolCache : IDisposable
         symbol = null;
         return false;
     }
-    internal bool TryGetSymbolByName(string symbolName, out 냶냙 symbol)
+    internal bool TryGetSymbolByName(string symbolName, out IDeltaSymbol symbol)
     {
         symbol = null;
         if (!symbolIds.TryGetValue(symbolName, out string value))

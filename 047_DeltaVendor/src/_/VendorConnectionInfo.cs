@@ -8,5 +8,5 @@ namespace 냎
         string Rest, string Ws, string ApiKey, string SecretKey,
         bool IsTestnet,
         string ConnectionName
-    ) : 냶.냶낾, 냶.냶낮;
+    ) : 냶.IDeltaConnectionEndpoints, 냶.IDeltaApiCredentials;
 }

@@ -22,25 +22,25 @@ namespace DeltaVendor.WebServer
     /// </summary>
     internal class DeltaMarketClient
     {
-        internal event 냶.냶낵 TradeReceived;
+        internal event 냶.DeltaTradeHandler TradeReceived;
 
-        internal event 냶.냶났 QuoteReceived;
+        internal event 냶.DeltaQuoteHandler QuoteReceived;
 
-        internal event 냶.냶낡 MarkPriceReceived;
+        internal event 냶.DeltaMarkPriceHandler MarkPriceReceived;
 
-        internal event 냶.냶낲 SpotPriceReceived;
+        internal event 냶.DeltaSpotPriceHandler SpotPriceReceived;
 
-        internal event 냶.냶낕 TickerReceived;
+        internal event 냶.DeltaTickerHandler TickerReceived;
 
-        internal event 냶.냶낢 OrderBookSnapshotReceived;
+        internal event 냶.DeltaOrderBookHandler OrderBookSnapshotReceived;
 
-        internal event 냶.냶낢 OrderBookUpdateReceived;
+        internal event 냶.DeltaOrderBookHandler OrderBookUpdateReceived;
 
-        private readonly 냶.냶낾 settings;
+        private readonly 냶.IDeltaConnectionEndpoints settings;
 
         private readonly HttpClient httpClient;
 
-        private readonly IDictionary<냶.냶냙, 냶.DeltaSymbol> subscriptionsBySymbol;
+        private readonly IDictionary<냶.IDeltaSymbol, 냶.DeltaSymbol> subscriptionsBySymbol;
 
         private readonly IDictionary<string, 냶.DeltaSymbol> subscriptionsByStream;
 
@@ -108,12 +108,12 @@ namespace DeltaVendor.WebServer
             }
         }
 
-        public DeltaMarketClient(냶.냶낾 connectionSettings)
+        public DeltaMarketClient(냶.IDeltaConnectionEndpoints connectionSettings)
         {
             this.settings = connectionSettings;
             this.httpClient = new HttpClient();
             this.httpClient.DefaultRequestHeaders.Add(a.x.낒났(), a.x.낒낡());
-            this.subscriptionsBySymbol = new Dictionary<냶.냶냙, 냶.DeltaSymbol>();
+            this.subscriptionsBySymbol = new Dictionary<냶.IDeltaSymbol, 냶.DeltaSymbol>();
             this.subscriptionsByStream = new Dictionary<string, 냶.DeltaSymbol>();
             this.streamListener = new global::DeltaVendor.API.DeltaStreamListener(this.settings.ConnectionName + a.x.낒낲(), this.settings.Ws);
             // Numbers may be read from JSON strings and are written as strings. Null members are
@@ -256,7 +256,7 @@ namespace DeltaVendor.WebServer
         /// 2000. The price type picks a symbol prefix. The result is sorted ascending. On
         /// cancellation or failure, whatever was gathered is returned, with the last error.
         /// </summary>
-        internal global::DeltaVendor.Common.OhlcBar[] GetCandles(냶.냶냙 symbol, 냶.DeltaResolution resolution, 냶.DeltaCandleSource priceType, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
+        internal global::DeltaVendor.Common.OhlcBar[] GetCandles(냶.IDeltaSymbol symbol, 냶.DeltaResolution resolution, 냶.DeltaCandleSource priceType, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
         {
             error = null;
             DateTime dateTime = from;
@@ -320,7 +320,7 @@ namespace DeltaVendor.WebServer
             return candles.ToArray();
         }
 
-        internal global::DeltaVendor.Common.Trade[] GetTrades(냶.냶냙 symbol, CancellationToken cancellationToken, out string error)
+        internal global::DeltaVendor.Common.Trade[] GetTrades(냶.IDeltaSymbol symbol, CancellationToken cancellationToken, out string error)
         {
             using (DeltaPublicRequestBuilder request = new DeltaPublicRequestBuilder(this.settings.Rest, new[] {
                             a.x.낒냱(), symbol.SymbolName}))
@@ -331,52 +331,52 @@ namespace DeltaVendor.WebServer
             }
         }
 
-        internal void SubscribeTicker(냶.냶냙 symbol)
+        internal void SubscribeTicker(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냠(), true);
         }
 
-        internal void UnsubscribeTicker(냶.냶냙 symbol)
+        internal void UnsubscribeTicker(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냠(), false);
         }
 
-        internal void SubscribeTrades(냶.냶냙 symbol)
+        internal void SubscribeTrades(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒낔(), true);
         }
 
-        internal void UnsubscribeTrades(냶.냶냙 symbol)
+        internal void UnsubscribeTrades(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒낔(), false);
         }
 
-        internal void SubscribeOrderBook(냶.냶냙 symbol)
+        internal void SubscribeOrderBook(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냩(), true);
         }
 
-        internal void UnsubscribeOrderBook(냶.냶냙 symbol)
+        internal void UnsubscribeOrderBook(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냩(), false);
         }
 
-        internal void SubscribeQuotes(냶.냶냙 symbol)
+        internal void SubscribeQuotes(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냗(), true);
         }
 
-        internal void UnsubscribeQuotes(냶.냶냙 symbol)
+        internal void UnsubscribeQuotes(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냗(), false);
         }
 
-        internal void SubscribeMarkPrice(냶.냶냙 symbol)
+        internal void SubscribeMarkPrice(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냿(), true);
         }
 
-        internal void UnsubscribeMarkPrice(냶.냶냙 symbol)
+        internal void UnsubscribeMarkPrice(냶.IDeltaSymbol symbol)
         {
             this.UpdateSubscription(symbol, a.x.낒냿(), false);
         }
@@ -387,7 +387,7 @@ namespace DeltaVendor.WebServer
         /// holder releases it. A symbol's first main subscription also opens the inner channel by
         /// calling itself with isInner set, and its last one closes that channel the same way.
         /// </summary>
-        private void UpdateSubscription(냶.냶냙 symbol, string channel, bool subscribe, bool isInner = false)
+        private void UpdateSubscription(냶.IDeltaSymbol symbol, string channel, bool subscribe, bool isInner = false)
         {
             bool sendRequest;
             bool updateMain;
