@@ -1,7 +1,7 @@
 using BellaVio.API;
 using Newtonsoft.Json;
 
-// Requests of the client 낭냜 whose classes are not in the repository (the part's Korean-named copy of the client
+// Requests of the client ValratecMqttClient whose classes are not in the repository (the part's Korean-named copy of the client
 // names them but their definitions are absent). Their message names and field names are this build's own: each
 // message name is a marker made from the class name, since the real ones are hidden.
 namespace 낭

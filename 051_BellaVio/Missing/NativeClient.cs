@@ -14,10 +14,10 @@ namespace NativeClient
     }
 
     /// <summary>
-    /// The client the public vendor builds (absent under this name): the part's order-service client 낭냔 (the MQTT
-    /// client 낭냜 with the account's balance, fill, position and strategy streams and the order requests).
+    /// The client the public vendor builds (absent under this name): the part's order-service client ValratecOrderServiceClient (the MQTT
+    /// client ValratecMqttClient with the account's balance, fill, position and strategy streams and the order requests).
     /// </summary>
-    internal class Client : 낭.낭냔
+    internal class Client : 낭.ValratecOrderServiceClient
     {
         public Client(ClientSettings settings) : base(settings)
         {
@@ -25,10 +25,10 @@ namespace NativeClient
     }
 
     /// <summary>
-    /// The vendor the public vendor forwards to (absent under this name): the part's trading vendor 낭.낭냻 (accounts,
-    /// orders, positions and trades over the market-data vendor 낭.낭넌).
+    /// The vendor the public vendor forwards to (absent under this name): the part's trading vendor 낭.BellaVioTradingVendor (accounts,
+    /// orders, positions and trades over the market-data vendor 낭.BellaVioMarketDataVendor).
     /// </summary>
-    internal class TraderVendor : 낭.낭냻
+    internal class TraderVendor : 낭.BellaVioTradingVendor
     {
         public TraderVendor(Client client) : base(client)
         {

@@ -2,7 +2,7 @@ using BellaVio.API;
 
 namespace BellaVio.Data.Transactions.ParameterBuilders;
 
-/// <summary>The order draft's factories under the Hangul names the trading vendor 낭냻 calls them by.</summary>
+/// <summary>The order draft's factories under the Hangul names the trading vendor BellaVioTradingVendor calls them by.</summary>
 internal partial class OrderRequestParameters
 {
     internal static OrderRequestParameters 낿(string symbolId, string account, double quantity, ValratecOrderSide side, ValratecOrderDuration duration)

@@ -117,14 +117,14 @@ namespace 낭
     internal static class TradingMembers
     {
         // Order-service client events.
-        internal static void 낿(this 낭냔 client, 낭냶 handler) => client.BalanceUpdated += handler;
-        internal static void 낒(this 낭냔 client, 낭냶 handler) => client.BalanceUpdated -= handler;
-        internal static void 낿(this 낭냔 client, 낭낣 handler) => client.FillsUpdated += handler;
-        internal static void 낒(this 낭냔 client, 낭낣 handler) => client.FillsUpdated -= handler;
-        internal static void 낿(this 낭냔 client, 낭냎 handler) => client.PositionSetUpdated += handler;
-        internal static void 낒(this 낭냔 client, 낭냎 handler) => client.PositionSetUpdated -= handler;
-        internal static void 낿(this 낭냔 client, 낭냯 handler) => client.StrategyEventsUpdated += handler;
-        internal static void 낒(this 낭냔 client, 낭냯 handler) => client.StrategyEventsUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, 낭냶 handler) => client.BalanceUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, 낭냶 handler) => client.BalanceUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, 낭낣 handler) => client.FillsUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, 낭낣 handler) => client.FillsUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, 낭냎 handler) => client.PositionSetUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, 낭냎 handler) => client.PositionSetUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, 낭냯 handler) => client.StrategyEventsUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, 낭냯 handler) => client.StrategyEventsUpdated -= handler;
 
         // Balances.
         internal static bool 낿(this 낭낺 balance, 낭낺 other) => balance.HasSameBalances(other);

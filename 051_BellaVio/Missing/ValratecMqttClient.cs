@@ -15,14 +15,14 @@ namespace 낭
 {
     /// <summary>
     /// The part's MQTT-over-WebSocket client of the back-end (absent from the repository), written from what the
-    /// market-data vendor 낭넌 calls on it. It follows the protocol of the part's own Korean-named copy of this client
+    /// market-data vendor BellaVioMarketDataVendor calls on it. It follows the protocol of the part's own Korean-named copy of this client
     /// (src/BellaVio/__/__.cs, not in the build): connect to ws(s)://host:port/base64/mqtt with the settings as JSON
     /// credentials, subscribe to the client's out-topic, wait for SERVER_READY, publish JSON requests (MESSAGE, MID) to
     /// the in-topic and route replies by MID_REF to their waiters; MARKET_DATA_UPDATE pushes quotes, trades and depth.
     /// The topic prefixes are not in the repository: they are markers ({IN}, {OUT}). Request message names are the
     /// part's hidden strings (markers).
     /// </summary>
-    internal class 낭냜 : ValratecSubscriptionClient
+    internal class ValratecMqttClient : ValratecSubscriptionClient
     {
         internal const string InTopicPrefix = "{IN}";
         internal const string OutTopicPrefix = "{OUT}";
@@ -46,7 +46,7 @@ namespace 낭
         private event 낭낭 DepthLevelReceived;
         private event 낒.낒낞 StatisticsReceived;
 
-        public 낭냜(낭냼 settings)
+        public ValratecMqttClient(낭냼 settings)
         {
             this.settings = settings;
             subscriptionBatcher = new ValratecUnsubscribeManager(this);
@@ -54,7 +54,7 @@ namespace 낭
 
         internal 낭냼 ClientSettings => settings;
 
-        /// <summary>The settings under the name the order-service client 낭냔 reads them.</summary>
+        /// <summary>The settings under the name the order-service client ValratecOrderServiceClient reads them.</summary>
         internal 낭냼 낺냋 => settings;
 
         internal bool IsConnected => client != null && client.IsConnected;
@@ -137,7 +137,7 @@ namespace 낭
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, nameof(낭냜));
+                Core.Instance.Loggers.Log(ex, nameof(ValratecMqttClient));
             }
             client.Dispose();
             client = null;
@@ -273,7 +273,7 @@ namespace 낭
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, nameof(낭냜));
+                Core.Instance.Loggers.Log(ex, nameof(ValratecMqttClient));
             }
         }
 
@@ -299,7 +299,7 @@ namespace 낭
             }
             catch (Exception ex)
             {
-                Core.Instance.Loggers.Log(ex, nameof(낭냜));
+                Core.Instance.Loggers.Log(ex, nameof(ValratecMqttClient));
             }
             return Task.CompletedTask;
         }
@@ -358,7 +358,7 @@ namespace 낭
             }
         }
 
-        /// <summary>Sends a request of the order-service client 낭냔 and collects its replies.</summary>
+        /// <summary>Sends a request of the order-service client ValratecOrderServiceClient and collects its replies.</summary>
         internal 낭낦<T> 낿<T>(낭냗 request, CancellationToken token) where T : 낭냿, new() => Send<T>(request, token);
 
         /// <summary>Sends a request whose replies end as the waiter made by <paramref name="createWaiter"/> decides.</summary>

@@ -7,15 +7,15 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
 namespace 낭{
-internal class 낭넌:Vendor
+internal class BellaVioMarketDataVendor:Vendor
 	{
-		private readonly 낭냜 client;
+		private readonly ValratecMqttClient client;
 		private readonly HashSet<string> knownExchanges;
 		protected readonly HashSet<string> 날냎;
 		protected readonly IDictionary<string,낭낲> 날낰;
 		protected readonly IDictionary<string,IDictionary<string,IList<낭냒>>> 날낣;
 
-		public 낭넌(낭냜 client)
+		public BellaVioMarketDataVendor(ValratecMqttClient client)
 		{
 			this.client=client;
 			this.날낰=new Dictionary<string,낭낲>();

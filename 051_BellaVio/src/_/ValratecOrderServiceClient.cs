@@ -11,7 +11,7 @@ namespace 낭 {
   /// position and strategy messages into events and wraps the fetch, submit, replace and cancel
   /// requests.
   /// </summary>
-  internal class 낭냔 : 낭냜, 낭냡 {
+  internal class ValratecOrderServiceClient : ValratecMqttClient, 낭냡 {
     private const string BalanceUpdateTopic = "SUBSCRIBE_ACCOUNT_BALANCE_UPDATE";
     private const string FillsUpdateTopic = "SUBSCRIBE_FILLS_UPDATE";
     private const string PositionsUpdateTopic = "SUBSCRIBE_POSITIONS_UPDATE";
@@ -24,7 +24,7 @@ namespace 낭 {
     internal event 낭낣 FillsUpdated;
     internal event 낭냯 StrategyEventsUpdated;
 
-    public 낭냔(낭냼 settings) : base(settings) {
+    public ValratecOrderServiceClient(낭냼 settings) : base(settings) {
       _orderIdSource = new 낭냭(this);
     }
 

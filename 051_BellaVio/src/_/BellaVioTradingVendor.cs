@@ -8,16 +8,16 @@ using TradingPlatform.BusinessLayer.Integration;
 using 낒;
 namespace 낭
 {
-    internal class 낭냻 : 낭넌
+    internal class BellaVioTradingVendor : BellaVioMarketDataVendor
     {
-        private readonly 낭냔 client;
+        private readonly ValratecOrderServiceClient client;
         private readonly 낭냬 orderStore;
         private readonly 낭낤 positionTracker;
         private readonly 낭낗 bracketTracker;
         private readonly 낭냕 pnlCalculators;
         private readonly IDictionary<string, 낭낺> balances;
         private Dictionary<string, string> accountLinks = new Dictionary<string, string>();
-        public 낭냻(낭냔 ac) : base(ac)
+        public BellaVioTradingVendor(ValratecOrderServiceClient ac) : base(ac)
         {
             this.client = ac;
             this.orderStore = new 낭냬();
