@@ -7,7 +7,7 @@ using Newtonsoft.Json;
 namespace 낭
 {
     /// <summary>Security definitions of a list of symbols.</summary>
-    internal class SecurityDefinitionsRequest : 낭냗
+    internal class SecurityDefinitionsRequest : OutgoingMessage
     {
         [JsonProperty("EXCH_SYMS")]
         public string[] Symbols { get; set; }
@@ -19,7 +19,7 @@ namespace 낭
     }
 
     /// <summary>Bar history as indicator series (volume, OHLC, tick count) of a symbol, by ticks or by period.</summary>
-    internal class IndicatorsHistoryRequest : 낭냗
+    internal class IndicatorsHistoryRequest : OutgoingMessage
     {
         [JsonProperty("EXCH_SYM")]
         public string SymbolId { get; set; }
@@ -47,7 +47,7 @@ namespace 낭
     }
 
     /// <summary>Trades of symbols' time ranges.</summary>
-    internal class TimeAndSalesRequest : 낭냗
+    internal class TimeAndSalesRequest : OutgoingMessage
     {
         [JsonProperty("PARAMETERS")]
         public TimeAndSalesRange[] Parameters { get; set; }
@@ -77,7 +77,7 @@ namespace 낭
     }
 
     /// <summary>Subscribes or unsubscribes symbols' quotes, trades or depth.</summary>
-    internal class MarketDataSubscriptionRequest : 낭냗
+    internal class MarketDataSubscriptionRequest : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }

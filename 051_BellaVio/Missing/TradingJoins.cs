@@ -4,6 +4,12 @@ using System.Runtime.Serialization;
 using System.Threading;
 using BellaVio.API;
 using Newtonsoft.Json;
+using BellaVio.API.Contracts;
+using BellaVio.Contracts;
+using BellaVio.Integration;
+using BellaVio.Internal;
+using BellaVio.Models;
+using 낭;
 
 // The trading side's types that exist nowhere in the repository under any name, written from their callers, and the
 // Hangul names used namespace-qualified, joined by deriving from the part's clear-named class.
@@ -60,7 +66,7 @@ namespace 낭
     }
 
     /// <summary>Subscription to the account's balance updates.</summary>
-    internal class 낭나 : 낭냗
+    internal class 낭나 : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }
@@ -76,7 +82,7 @@ namespace 낭
     }
 
     /// <summary>Subscription to the accounts' fills.</summary>
-    internal class 낭넍 : 낭냗
+    internal class 낭넍 : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }
@@ -95,7 +101,7 @@ namespace 낭
     }
 
     /// <summary>Subscription to the accounts' position sets.</summary>
-    internal class 낭낮 : 낭냗
+    internal class 낭낮 : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }
@@ -117,50 +123,50 @@ namespace 낭
     internal static class TradingMembers
     {
         // Order-service client events.
-        internal static void 낿(this ValratecOrderServiceClient client, 낭냶 handler) => client.BalanceUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, 낭냶 handler) => client.BalanceUpdated -= handler;
-        internal static void 낿(this ValratecOrderServiceClient client, 낭낣 handler) => client.FillsUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, 낭낣 handler) => client.FillsUpdated -= handler;
-        internal static void 낿(this ValratecOrderServiceClient client, 낭냎 handler) => client.PositionSetUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, 낭냎 handler) => client.PositionSetUpdated -= handler;
-        internal static void 낿(this ValratecOrderServiceClient client, 낭냯 handler) => client.StrategyEventsUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, 낭냯 handler) => client.StrategyEventsUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, BalanceReceivedHandler handler) => client.BalanceUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, BalanceReceivedHandler handler) => client.BalanceUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, EntityReceivedHandler handler) => client.FillsUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, EntityReceivedHandler handler) => client.FillsUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, UpdateReceivedHandler handler) => client.PositionSetUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, UpdateReceivedHandler handler) => client.PositionSetUpdated -= handler;
+        internal static void 낿(this ValratecOrderServiceClient client, NotificationReceivedHandler handler) => client.StrategyEventsUpdated += handler;
+        internal static void 낒(this ValratecOrderServiceClient client, NotificationReceivedHandler handler) => client.StrategyEventsUpdated -= handler;
 
         // Balances.
-        internal static bool 낿(this 낭낺 balance, 낭낺 other) => balance.HasSameBalances(other);
+        internal static bool 낿(this AccountState balance, AccountState other) => balance.HasSameBalances(other);
 
         // Strategy-id source.
-        internal static bool 낿(this 낭냭 source, CancellationToken token, out string error) => source.TryInitialize(token, out error);
-        internal static long? 낒(this 낭냭 source, CancellationToken token, out string error) => source.Next(token, out error);
+        internal static bool 낿(this ValratecQueryLastDataResult source, CancellationToken token, out string error) => source.TryInitialize(token, out error);
+        internal static long? 낒(this ValratecQueryLastDataResult source, CancellationToken token, out string error) => source.Next(token, out error);
 
         // Order store.
-        internal static IList<낭납> 낿(this 낭냬 store, 낭낾[] updates) => store.ProcessUpdates(updates);
-        internal static bool 낿(this 낭냬 store, string orderId, out 낭납 order) => store.TryGetOrder(orderId, out order);
+        internal static IList<StrategyOrder> 낿(this StrategyTracker store, StrategyEvent[] updates) => store.ProcessUpdates(updates);
+        internal static bool 낿(this StrategyTracker store, string orderId, out StrategyOrder order) => store.TryGetOrder(orderId, out order);
 
         // Positions.
-        internal static void 낿(this 낭낤 cache, Action<낭냱> handler) => cache.PositionUpdated += handler;
-        internal static void 낒(this 낭낤 cache, Action<낭냱> handler) => cache.PositionUpdated -= handler;
-        internal static void 낭(this 낭낤 cache, Action<낭냱> handler) => cache.PositionRemoved += handler;
-        internal static void 넌(this 낭낤 cache, Action<낭냱> handler) => cache.PositionRemoved -= handler;
-        internal static void 낿(this 낭낤 cache, 낭넑 positionSet) => cache.ApplyChanges(positionSet);
+        internal static void 낿(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionUpdated += handler;
+        internal static void 낒(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionUpdated -= handler;
+        internal static void 낭(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionRemoved += handler;
+        internal static void 넌(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionRemoved -= handler;
+        internal static void 낿(this ValratecPositionsCache cache, PositionSet positionSet) => cache.ApplyChanges(positionSet);
 
         // Brackets of positions.
-        internal static void 낿(this 낭낗 store, string positionId, string symbolId) => store.Add(positionId, symbolId);
-        internal static void 낿(this 낭낗 store, string positionId) => store.Remove(positionId);
-        internal static bool 낿(this 낭낗 store, string positionId, out 낭낙 brackets) => store.TryGet(positionId, out brackets);
-        internal static void 낿(this 낭낗 store, 낭납 order) => store.Update(order);
-        internal static string[] 낿(this 낭낙 brackets) => brackets.GetStopLossIds();
-        internal static string[] 낒(this 낭낙 brackets) => brackets.GetTakeProfitIds();
-        internal static void 낿(this 낭낙 brackets, string strategyId) => brackets.AddTakeProfit(strategyId);
-        internal static void 낒(this 낭낙 brackets, string strategyId) => brackets.AddStopLoss(strategyId);
-        internal static void 낭(this 낭낙 brackets, string strategyId) => brackets.SetBrackets(strategyId);
+        internal static void 낿(this PositionBracketsStore store, string positionId, string symbolId) => store.Add(positionId, symbolId);
+        internal static void 낿(this PositionBracketsStore store, string positionId) => store.Remove(positionId);
+        internal static bool 낿(this PositionBracketsStore store, string positionId, out PositionBrackets brackets) => store.TryGet(positionId, out brackets);
+        internal static void 낿(this PositionBracketsStore store, StrategyOrder order) => store.Update(order);
+        internal static string[] 낿(this PositionBrackets brackets) => brackets.GetStopLossIds();
+        internal static string[] 낒(this PositionBrackets brackets) => brackets.GetTakeProfitIds();
+        internal static void 낿(this PositionBrackets brackets, string strategyId) => brackets.AddTakeProfit(strategyId);
+        internal static void 낒(this PositionBrackets brackets, string strategyId) => brackets.AddStopLoss(strategyId);
+        internal static void 낭(this PositionBrackets brackets, string strategyId) => brackets.SetBrackets(strategyId);
 
         // PnL calculators.
-        internal static void 낿(this 낭냕 store) => store.Clear();
-        internal static void 낿(this 낭냕 store, string symbolId, 낭났 position) => store.Add(symbolId, position);
-        internal static bool 낿(this 낭냕 store, string symbolId, out 낭냀 calculator) => store.TryGet(symbolId, out calculator);
-        internal static void 낿(this 낭냀 calculator, 낭냪 orderEvent) => calculator.Add(orderEvent);
-        internal static bool 낿(this 낭냀 calculator, 낭냪 orderEvent, 낭넃 definition, out double pnl) => calculator.TryCalculateRealizedPnl(orderEvent, definition, out pnl);
+        internal static void 낿(this PositionCalculatorStore store) => store.Clear();
+        internal static void 낿(this PositionCalculatorStore store, string symbolId, PositionEntry position) => store.Add(symbolId, position);
+        internal static bool 낿(this PositionCalculatorStore store, string symbolId, out PositionCalculator calculator) => store.TryGet(symbolId, out calculator);
+        internal static void 낿(this PositionCalculator calculator, ValratecOrderUpdateModel orderEvent) => calculator.Add(orderEvent);
+        internal static bool 낿(this PositionCalculator calculator, ValratecOrderUpdateModel orderEvent, 낭넃 definition, out double pnl) => calculator.TryCalculateRealizedPnl(orderEvent, definition, out pnl);
     }
 }
 
@@ -203,7 +209,7 @@ namespace 넌
     internal class 넌낙 : TrailingOrderModifyRequest { public 넌낙(낭냝 order) : base(order) { } }
 
     /// <summary>Subscription to the trader's strategy events.</summary>
-    internal class 넌낿 : 낭냗
+    internal class 넌낿 : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }

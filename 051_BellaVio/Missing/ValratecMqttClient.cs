@@ -10,6 +10,8 @@ using MQTTnet.Protocol;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
+using BellaVio.Contracts;
+using BellaVio.Data;
 
 namespace 낭
 {
@@ -33,7 +35,7 @@ namespace 낭
         private const string MarketDataUpdate = "MARKET_DATA_UPDATE";
         private const long ServerReadyId = long.MinValue;
 
-        private readonly 낭냼 settings;
+        private readonly ConnectionSettings settings;
         private readonly ConcurrentDictionary<long, ValratecResponseWaiter> waiters = new();
         private readonly Dictionary<string, Dictionary<ValratecSubscriptionType, int>> subscriptions = new();
         private readonly HashSet<string> quotedSymbols = new();
@@ -41,21 +43,21 @@ namespace 낭
         private IMqttClient client;
 
         private event 낒.낒낮 TradeReceived;
-        private event 낭낿 QuoteReceived;
-        private event 낭낒 DepthSnapshotReceived;
-        private event 낭낭 DepthLevelReceived;
+        private event QuoteReceivedHandler QuoteReceived;
+        private event ItemsReceivedHandler DepthSnapshotReceived;
+        private event ItemReceivedHandler DepthLevelReceived;
         private event 낒.낒낞 StatisticsReceived;
 
-        public ValratecMqttClient(낭냼 settings)
+        public ValratecMqttClient(ConnectionSettings settings)
         {
             this.settings = settings;
             subscriptionBatcher = new ValratecUnsubscribeManager(this);
         }
 
-        internal 낭냼 ClientSettings => settings;
+        internal ConnectionSettings ClientSettings => settings;
 
         /// <summary>The settings under the name the order-service client ValratecOrderServiceClient reads them.</summary>
-        internal 낭냼 낺냋 => settings;
+        internal ConnectionSettings 낺냋 => settings;
 
         internal bool IsConnected => client != null && client.IsConnected;
 
@@ -63,12 +65,12 @@ namespace 낭
 
         internal void 낿(낒.낒낮 handler) => TradeReceived += handler;
         internal void 낒(낒.낒낮 handler) => TradeReceived -= handler;
-        internal void 낿(낭낿 handler) => QuoteReceived += handler;
-        internal void 낒(낭낿 handler) => QuoteReceived -= handler;
-        internal void 낿(낭낒 handler) => DepthSnapshotReceived += handler;
-        internal void 낒(낭낒 handler) => DepthSnapshotReceived -= handler;
-        internal void 낿(낭낭 handler) => DepthLevelReceived += handler;
-        internal void 낒(낭낭 handler) => DepthLevelReceived -= handler;
+        internal void 낿(QuoteReceivedHandler handler) => QuoteReceived += handler;
+        internal void 낒(QuoteReceivedHandler handler) => QuoteReceived -= handler;
+        internal void 낿(ItemsReceivedHandler handler) => DepthSnapshotReceived += handler;
+        internal void 낒(ItemsReceivedHandler handler) => DepthSnapshotReceived -= handler;
+        internal void 낿(ItemReceivedHandler handler) => DepthLevelReceived += handler;
+        internal void 낒(ItemReceivedHandler handler) => DepthLevelReceived -= handler;
         internal void 낿(낒.낒낞 handler) => StatisticsReceived += handler;
         internal void 낒(낒.낒낞 handler) => StatisticsReceived -= handler;
 
@@ -103,7 +105,7 @@ namespace 낭
                 return false;
             }
 
-            낭낦<낭냿> ready = Send<낭냿>(SubscribeOutTopic, ServerReadyId, ServerReady, token);
+            낭낦<ResponseMessage> ready = Send<ResponseMessage>(SubscribeOutTopic, ServerReadyId, ServerReady, token);
             error = ready.FormattedError;
             if (ready.IsSuccess)
                 subscriptionBatcher.Start();
@@ -113,7 +115,7 @@ namespace 낭
         /// <summary>Sets the server's update rate cap.</summary>
         internal bool 낿(int maxUpdatesPerSecond, CancellationToken token, out string error)
         {
-            낭낦<낭냿> result = Send<낭냿>(new UpdateRateRequest { MaxUpdatesPerSecond = maxUpdatesPerSecond }, token);
+            낭낦<ResponseMessage> result = Send<ResponseMessage>(new UpdateRateRequest { MaxUpdatesPerSecond = maxUpdatesPerSecond }, token);
             error = result.FormattedError;
             return result.IsSuccess;
         }
@@ -151,7 +153,7 @@ namespace 낭
         }
 
         /// <summary>Symbol search.</summary>
-        internal 낭냄 낿(string filter, int maxCount, CancellationToken token)
+        internal SearchResult 낿(string filter, int maxCount, CancellationToken token)
         {
             var result = Send<SearchResponse>(new SymbolSearchRequest { MaxCount = maxCount, PreferActive = true, SearchFilter = filter }, token);
             return result.Messages.FirstOrDefault()?.SearchResult;
@@ -186,15 +188,15 @@ namespace 낭
         }
 
         /// <summary>Tick-bar series (one per indicator label) of the last <paramref name="count"/> bars.</summary>
-        internal 낭냚[] 낿(string symbolId, int ticksCount, long count, CancellationToken token, out string error)
+        internal IndicatorData[] 낿(string symbolId, int ticksCount, long count, CancellationToken token, out string error)
             => LoadIndicators(new IndicatorsHistoryRequest(symbolId, count) { TicksCount = ticksCount }, token, out error);
 
         /// <summary>Time-bar series (one per indicator label) of the last <paramref name="count"/> bars.</summary>
-        internal 낭냚[] 낿(string symbolId, int periodMultiplier, ValratecHistoryPeriod period, long count, CancellationToken token, out string error)
+        internal IndicatorData[] 낿(string symbolId, int periodMultiplier, ValratecHistoryPeriod period, long count, CancellationToken token, out string error)
             => LoadIndicators(new IndicatorsHistoryRequest(symbolId, count) { Period = period, PeriodMultiplier = periodMultiplier }, token, out error);
 
         /// <summary>Trades of a range, at most <paramref name="limit"/>, earliest first.</summary>
-        internal 낭냐[] 낿(string symbolId, DateTime from, DateTime to, int limit, CancellationToken token, out string error)
+        internal TradeRecord[] 낿(string symbolId, DateTime from, DateTime to, int limit, CancellationToken token, out string error)
         {
             var request = new TimeAndSalesRequest
             {
@@ -212,7 +214,7 @@ namespace 낭
             };
             var result = Send<TimeAndSalesResponse>(request, token, TimeSpan.FromSeconds(120), showDuration: false);
             error = result.FormattedError;
-            return 낭냮.낿(result, r => r.Result?.SelectMany(item => item.Trades ?? Array.Empty<낭냐>())).ToArray();
+            return 낭냮.낿(result, r => r.Result?.SelectMany(item => item.Trades ?? Array.Empty<TradeRecord>())).ToArray();
         }
 
         internal void 낭(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Quote, true);
@@ -222,9 +224,9 @@ namespace 낭
         internal void 낰(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Last, false);
         internal void 냶(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Level2, false);
 
-        private 낭냚[] LoadIndicators(IndicatorsHistoryRequest request, CancellationToken token, out string error)
+        private IndicatorData[] LoadIndicators(IndicatorsHistoryRequest request, CancellationToken token, out string error)
         {
-            var result = Send<IndicatorsResponse<낭냚>>(request, token, TimeSpan.FromSeconds(120), showDuration: false);
+            var result = Send<IndicatorsResponse<IndicatorData>>(request, token, TimeSpan.FromSeconds(120), showDuration: false);
             error = result.FormattedError;
             return 낭냮.낿(result, r => r.Indicators).ToArray();
         }
@@ -346,33 +348,33 @@ namespace 낭
                 if (IsSubscribed(trade.SymbolId, ValratecSubscriptionType.Last))
                     TradeReceived?.Invoke(trade.SymbolId, trade);
             }
-            foreach (낭넁 depth in update.Depths ?? Array.Empty<낭넁>())
+            foreach (DepthSnapshot depth in update.Depths ?? Array.Empty<DepthSnapshot>())
             {
                 if (!IsSubscribed(depth.SymbolId, ValratecSubscriptionType.Level2) || depth.Levels == null)
                     continue;
                 if (depth.Reset)
                     DepthSnapshotReceived?.Invoke(depth.SymbolId, depth.Levels);
                 else
-                    foreach (낭넏 level in depth.Levels)
+                    foreach (DepthLevel level in depth.Levels)
                         DepthLevelReceived?.Invoke(depth.SymbolId, level);
             }
         }
 
         /// <summary>Sends a request of the order-service client ValratecOrderServiceClient and collects its replies.</summary>
-        internal 낭낦<T> 낿<T>(낭냗 request, CancellationToken token) where T : 낭냿, new() => Send<T>(request, token);
+        internal 낭낦<T> 낿<T>(OutgoingMessage request, CancellationToken token) where T : ResponseMessage, new() => Send<T>(request, token);
 
         /// <summary>Sends a request whose replies end as the waiter made by <paramref name="createWaiter"/> decides.</summary>
-        internal 낭낦<T> 낿<T>(낭냗 request, CancellationToken token, Func<long, ValratecResponseWaiter> createWaiter) where T : 낭냿, new()
+        internal 낭낦<T> 낿<T>(OutgoingMessage request, CancellationToken token, Func<long, ValratecResponseWaiter> createWaiter) where T : ResponseMessage, new()
             => Send<T>(() => Publish(request), request.MId, request.Message, token, createWaiter: createWaiter);
 
-        private 낭낦<T> Send<T>(낭냗 request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true) where T : 낭냿, new()
+        private 낭낦<T> Send<T>(OutgoingMessage request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true) where T : ResponseMessage, new()
             => Send<T>(() => Publish(request), request.MId, request.Message, token, timeout, showDuration);
 
         /// <summary>
         /// Registers the waiter, runs the send, waits (60 s unless given) and turns the collected replies into
         /// <typeparamref name="T"/>; timeouts and failures come back as an error result.
         /// </summary>
-        private 낭낦<T> Send<T>(Action send, long id, string request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true, Func<long, ValratecResponseWaiter> createWaiter = null) where T : 낭냿, new()
+        private 낭낦<T> Send<T>(Action send, long id, string request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true, Func<long, ValratecResponseWaiter> createWaiter = null) where T : ResponseMessage, new()
         {
             try
             {
@@ -394,7 +396,7 @@ namespace 낭
             }
         }
 
-        private void Publish(낭냗 request)
+        private void Publish(OutgoingMessage request)
         {
             string json = JsonConvert.SerializeObject(request, new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore });
             MqttApplicationMessage message = new MqttApplicationMessageBuilder()

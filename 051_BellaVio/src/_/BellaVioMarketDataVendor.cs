@@ -5,6 +5,9 @@ using System.Text;
 using System.Threading;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
+using BellaVio.Contracts;
+using BellaVio.Data;
+using BellaVio.Internal;
 
 namespace 낭{
 internal class BellaVioMarketDataVendor:Vendor
@@ -12,13 +15,13 @@ internal class BellaVioMarketDataVendor:Vendor
 		private readonly ValratecMqttClient client;
 		private readonly HashSet<string> knownExchanges;
 		protected readonly HashSet<string> 날냎;
-		protected readonly IDictionary<string,낭낲> 날낰;
+		protected readonly IDictionary<string,ISymbolInfo> 날낰;
 		protected readonly IDictionary<string,IDictionary<string,IList<낭냒>>> 날낣;
 
 		public BellaVioMarketDataVendor(ValratecMqttClient client)
 		{
 			this.client=client;
-			this.날낰=new Dictionary<string,낭낲>();
+			this.날낰=new Dictionary<string,ISymbolInfo>();
 			this.날낣=new Dictionary<string,IDictionary<string,IList<낭냒>>>();
 			this.knownExchanges=new HashSet<string>();
 			this.날냎=new HashSet<string>();
@@ -58,9 +61,9 @@ internal class BellaVioMarketDataVendor:Vendor
 				// Each handler kind is registered here and removed in Disconnect with a matching
 				// delegate of the same type. The two lists must stay in step.
 				this.client.낿(new 낒.낒낮(this.OnMarketData));
-				this.client.낿(new 낭낿(this.OnMarketData));
-				this.client.낿(new 낭낒(this.OnMarketData));
-				this.client.낿(new 낭낭(this.OnMarketData));
+				this.client.낿(new QuoteReceivedHandler(this.OnMarketData));
+				this.client.낿(new ItemsReceivedHandler(this.OnMarketData));
+				this.client.낿(new ItemReceivedHandler(this.OnMarketData));
 				this.client.낿(new 낒.낒낞(this.OnMarketData));
 			}
 			base.OnConnected(token);
@@ -70,9 +73,9 @@ internal class BellaVioMarketDataVendor:Vendor
 			if(this.client!=null)
 			{
 				this.client.낒(new 낒.낒낮(this.OnMarketData));
-				this.client.낒(new 낭낿(this.OnMarketData));
-				this.client.낒(new 낭낒(this.OnMarketData));
-				this.client.낒(new 낭낭(this.OnMarketData));
+				this.client.낒(new QuoteReceivedHandler(this.OnMarketData));
+				this.client.낒(new ItemsReceivedHandler(this.OnMarketData));
+				this.client.낒(new ItemReceivedHandler(this.OnMarketData));
 				this.client.낒(new 낒.낒낞(this.OnMarketData));
 				this.client.낿();
 			}
@@ -157,7 +160,7 @@ internal class BellaVioMarketDataVendor:Vendor
 		public override IList<MessageSymbolInfo> SearchSymbols(SearchSymbolsRequestParameters requestParameters)
 		{
 			List<MessageSymbolInfo> list=new List<MessageSymbolInfo>();
-			낭냄 result=this.client.낿(requestParameters.FilterName,100,requestParameters.CancellationToken);
+			SearchResult result=this.client.낿(requestParameters.FilterName,100,requestParameters.CancellationToken);
 			if(result!=null)
 			{
 				// Liquid symbols win. The full list is used only when the liquid list is null; an
@@ -358,7 +361,7 @@ internal class BellaVioMarketDataVendor:Vendor
 					return this.LoadBarHistory(delegate(long limit)
 					{
 						string error;
-						return new ValueTuple<낭냚[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTickBars.TicksCount,limit,requestParameters.CancellationToken,out error),error);
+						return new ValueTuple<IndicatorData[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTickBars.TicksCount,limit,requestParameters.CancellationToken,out error),error);
 					},requestParameters);
 				}
 				HistoryAggregationTime historyAggregationTime;
@@ -367,7 +370,7 @@ internal class BellaVioMarketDataVendor:Vendor
 					return this.LoadBarHistory(delegate(long limit)
 					{
 						string error;
-						return new ValueTuple<낭냚[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTime.Period.PeriodMultiplier,global::낒.낒냅.낿(historyAggregationTime.Period.BasePeriod),limit,requestParameters.CancellationToken,out error),error);
+						return new ValueTuple<IndicatorData[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTime.Period.PeriodMultiplier,global::낒.낒냅.낿(historyAggregationTime.Period.BasePeriod),limit,requestParameters.CancellationToken,out error),error);
 					},requestParameters);
 				}
 				return new List<IHistoryItem>();
@@ -383,7 +386,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				string error;
 				// An error string stops paging. The ticks gathered so far are still returned, and
 				// the error is sent to the platform as a refused deal ticket.
-				낭냐[] array=this.client.낿(requestParameters.SymbolId,fromTime,toTime,5000,token,out error);
+				TradeRecord[] array=this.client.낿(requestParameters.SymbolId,fromTime,toTime,5000,token,out error);
 				if(token.IsCancellationRequested)
 				{
 					break;
@@ -397,7 +400,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				{
 					break;
 				}
-				foreach(낭냐 row in array)
+				foreach(TradeRecord row in array)
 				{
 					// Tick times must strictly increase, so a row whose time is not after the
 					// previous one is moved to one tick after it. Example: three rows all at tick
@@ -430,7 +433,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			}
 			return list;
 		}
-		private IList<IHistoryItem> LoadBarHistory(Func<long,ValueTuple<낭냚[],string>> loadingFunc,HistoryRequestParameters requestParameters)
+		private IList<IHistoryItem> LoadBarHistory(Func<long,ValueTuple<IndicatorData[],string>> loadingFunc,HistoryRequestParameters requestParameters)
 		{
 			List<IHistoryItem> list=new List<IHistoryItem>();
 			CancellationToken ct=requestParameters.CancellationToken;
@@ -452,7 +455,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			{
 				count=1L;
 			}
-			ValueTuple<낭냚[],string> valueTuple=loadingFunc(count);
+			ValueTuple<IndicatorData[],string> valueTuple=loadingFunc(count);
 			if(ct.IsCancellationRequested)
 			{
 				return list;
@@ -467,7 +470,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			// series already produced, and their other dates are skipped. So the first series
 			// decides which bars exist.
 			bool isFirstSeries=true;
-			foreach(낭냚 series in valueTuple.Item1)
+			foreach(IndicatorData series in valueTuple.Item1)
 			{
 				for(int j=0;j<series.Values.Length;j++)
 				{
@@ -640,14 +643,14 @@ internal class BellaVioMarketDataVendor:Vendor
 				AggressorFlag=global::낒.낒냅.낿(trade.AggressorSide)
 			});
 		}
-		private void OnMarketData(string symbolId,낭냧 quote)
+		private void OnMarketData(string symbolId,IQuote quote)
 		{
 			base.PushMessage(new Quote(symbolId,quote.Bid.GetValueOrDefault(),quote.BidSize.GetValueOrDefault(),quote.Ask.GetValueOrDefault(),quote.AskSize.GetValueOrDefault(),quote.Time));
 		}
-		private void OnMarketData(string symbolId,낭넏[] levels)
+		private void OnMarketData(string symbolId,DepthLevel[] levels)
 		{
 			DOMQuote dOMQuote=new DOMQuote(symbolId,Core.Instance.TimeUtils.DateTimeUtcNow);
-			foreach(낭넏 row in levels)
+			foreach(DepthLevel row in levels)
 			{
 				Level2Quote level2Quote=CreateLevel2Quote(symbolId,row);
 				if(level2Quote.PriceType==QuotePriceType.Ask)
@@ -661,7 +664,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			}
 			base.PushMessage(dOMQuote);
 		}
-		private void OnMarketData(string symbolId,낭넏 level)
+		private void OnMarketData(string symbolId,DepthLevel level)
 		{
 			base.PushMessage(CreateLevel2Quote(symbolId,level));
 		}
@@ -791,7 +794,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			messageSymbolInfo.UnderlierId=option.UnderlierId;
 			return messageSymbolInfo;
 		}
-		private static Level2Quote CreateLevel2Quote(string symbolId,낭넏 level)
+		private static Level2Quote CreateLevel2Quote(string symbolId,DepthLevel level)
 		{
 			// The level id is a side prefix, an underscore and the level number. Bid and ask
 			// levels with the same number therefore get different ids.
@@ -840,7 +843,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				MinimumChange=symbol.DisplayFactor.Value
 			});
 		}
-		private static void FillSymbolInfo(MessageSymbolInfo info,낭낲 symbol)
+		private static void FillSymbolInfo(MessageSymbolInfo info,ISymbolInfo symbol)
 		{
 			info.SymbolType=global::낒.낒냅.낿(symbol.SymbolType);
 			info.Description=symbol.Description;

@@ -6,25 +6,30 @@ using BellaVio.API;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using 낒;
+using BellaVio.API.Contracts;
+using BellaVio.Contracts;
+using BellaVio.Integration;
+using BellaVio.Internal;
+using BellaVio.Models;
 namespace 낭
 {
     internal class BellaVioTradingVendor : BellaVioMarketDataVendor
     {
         private readonly ValratecOrderServiceClient client;
-        private readonly 낭냬 orderStore;
-        private readonly 낭낤 positionTracker;
-        private readonly 낭낗 bracketTracker;
-        private readonly 낭냕 pnlCalculators;
-        private readonly IDictionary<string, 낭낺> balances;
+        private readonly StrategyTracker orderStore;
+        private readonly ValratecPositionsCache positionTracker;
+        private readonly PositionBracketsStore bracketTracker;
+        private readonly PositionCalculatorStore pnlCalculators;
+        private readonly IDictionary<string, AccountState> balances;
         private Dictionary<string, string> accountLinks = new Dictionary<string, string>();
         public BellaVioTradingVendor(ValratecOrderServiceClient ac) : base(ac)
         {
             this.client = ac;
-            this.orderStore = new 낭냬();
-            this.bracketTracker = new 낭낗();
-            this.balances = new Dictionary<string, 낭낺>();
-            this.pnlCalculators = new 낭냕();
-            this.positionTracker = new 낭낤(ValratecPositionSetType.STMT);
+            this.orderStore = new StrategyTracker();
+            this.bracketTracker = new PositionBracketsStore();
+            this.balances = new Dictionary<string, AccountState>();
+            this.pnlCalculators = new PositionCalculatorStore();
+            this.positionTracker = new ValratecPositionsCache(ValratecPositionSetType.STMT);
         }
         public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
         {
@@ -49,12 +54,12 @@ namespace 낭
             {
                 return ConnectionResult.CreateFail(a.v.낒냤(), null);
             }
-            IList<낭냺> strategies;
-            낭넑[] positionSets;
-            낭냪[] orderEvents;
+            IList<StrategyParamsResponse> strategies;
+            PositionSet[] positionSets;
+            ValratecOrderUpdateModel[] orderEvents;
             // Balances are keyed by currency, so a later balance in the same currency replaces an
             // earlier one.
-            foreach (낭낺 balance in accountInfo.Balances)
+            foreach (AccountState balance in accountInfo.Balances)
             {
                 this.balances[balance.Currency] = balance;
             }
@@ -67,7 +72,7 @@ namespace 낭
             {
                 return ConnectionResult.CreateFail(error, null);
             }
-            foreach (낭냺 strategy in strategies)
+            foreach (StrategyParamsResponse strategy in strategies)
             {
                 if (strategy != null)
                 {
@@ -89,7 +94,7 @@ namespace 낭
             }
             if (positionSets.Length != 0)
             {
-                foreach (낭넑 positionSet in positionSets)
+                foreach (PositionSet positionSet in positionSets)
                 {
                     // Only STMT sets are fed to the tracker, matching the set type the tracker was
                     // created with.
@@ -107,7 +112,7 @@ namespace 낭
             // History is rebuilt before brackets are seeded, so every tracked position gets a
             // bracket entry keyed by its id and symbol.
             this.LoadPositionHistory(token, positionSets, orderEvents);
-            foreach (낭냱 position in this.positionTracker.PositionsCache.Values)
+            foreach (ValratecPositionsCacheEntry position in this.positionTracker.PositionsCache.Values)
             {
                 this.bracketTracker.낿(position.PositionId, position.Symbol);
             }
@@ -119,15 +124,15 @@ namespace 낭
             {
                 // The same method groups are removed in Disconnect. Delegates built from the same
                 // method and target compare equal, so the removal matches these subscriptions.
-                this.client.낿(new 낭냶(this.OnUpdate));
-                this.client.낿(new 낭낣(this.OnUpdate));
-                this.client.낿(new 낭냎(this.OnUpdate));
-                this.client.낿(new 낭냯(this.OnUpdate));
+                this.client.낿(new BalanceReceivedHandler(this.OnUpdate));
+                this.client.낿(new EntityReceivedHandler(this.OnUpdate));
+                this.client.낿(new UpdateReceivedHandler(this.OnUpdate));
+                this.client.낿(new NotificationReceivedHandler(this.OnUpdate));
             }
             if (this.positionTracker != null)
             {
-                this.positionTracker.낿(new Action<낭냱>(this.OnPositionUpdated));
-                this.positionTracker.낭(new Action<낭냱>(this.OnPositionClosed));
+                this.positionTracker.낿(new Action<ValratecPositionsCacheEntry>(this.OnPositionUpdated));
+                this.positionTracker.낭(new Action<ValratecPositionsCacheEntry>(this.OnPositionClosed));
             }
             base.OnConnected(token);
         }
@@ -135,15 +140,15 @@ namespace 낭
         {
             if (this.client != null)
             {
-                this.client.낒(new 낭냶(this.OnUpdate));
-                this.client.낒(new 낭낣(this.OnUpdate));
-                this.client.낒(new 낭냎(this.OnUpdate));
-                this.client.낒(new 낭냯(this.OnUpdate));
+                this.client.낒(new BalanceReceivedHandler(this.OnUpdate));
+                this.client.낒(new EntityReceivedHandler(this.OnUpdate));
+                this.client.낒(new UpdateReceivedHandler(this.OnUpdate));
+                this.client.낒(new NotificationReceivedHandler(this.OnUpdate));
             }
             if (this.positionTracker != null)
             {
-                this.positionTracker.낒(new Action<낭냱>(this.OnPositionUpdated));
-                this.positionTracker.넌(new Action<낭냱>(this.OnPositionClosed));
+                this.positionTracker.낒(new Action<ValratecPositionsCacheEntry>(this.OnPositionUpdated));
+                this.positionTracker.넌(new Action<ValratecPositionsCacheEntry>(this.OnPositionClosed));
                 // The tracker is disposed only after its handlers are detached.
                 this.positionTracker.Dispose();
             }
@@ -154,7 +159,7 @@ namespace 낭
         public override IList<MessageAccount> GetAccounts(CancellationToken token)
         {
             List<MessageAccount> accounts = new List<MessageAccount>();
-            foreach (낭낺 balance in this.balances.Values)
+            foreach (AccountState balance in this.balances.Values)
             {
                 string link;
                 string linkError;
@@ -172,7 +177,7 @@ namespace 낭
         public override IList<MessageAsset> GetAssets(CancellationToken token)
         {
             IList<MessageAsset> assets = base.GetAssets(token);
-            foreach (낭낺 balance in this.balances.Values)
+            foreach (AccountState balance in this.balances.Values)
             {
                 if (!날냎.Contains(balance.Currency))
                 {
@@ -288,7 +293,7 @@ namespace 낭
         public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
         {
             List<MessageOpenOrder> orders = new List<MessageOpenOrder>();
-            foreach (낭납 order in this.orderStore.OperOrders)
+            foreach (StrategyOrder order in this.orderStore.OperOrders)
             {
                 MessageOpenOrder openOrder;
                 if (this.TryCreateOpenOrder(order, out openOrder))
@@ -301,7 +306,7 @@ namespace 낭
         public override IList<MessageOpenPosition> GetPositions(CancellationToken token)
         {
             List<MessageOpenPosition> positions = new List<MessageOpenPosition>();
-            foreach (낭냱 position in this.positionTracker.PositionsCache.Values)
+            foreach (ValratecPositionsCacheEntry position in this.positionTracker.PositionsCache.Values)
             {
                 MessageOpenPosition openPosition;
                 if (TryCreatePosition(position, out openPosition))
@@ -333,7 +338,7 @@ namespace 낭
             bool placeRequest = true;
             TradingOperationResult result = TradingOperationResult.CreateError(parameters.RequestId, a.v.낒냴());
             낭냝 request = CreateOrderRequest(parameters, true);
-            낭낙 brackets = null;
+            PositionBrackets brackets = null;
             // A stop-loss or take-profit order aimed at a tracked position is checked against the
             // brackets already recorded for that position before anything is sent.
             if (request != null && (request.IsPotentialStopLoss || request.IsPotentialTakeProfit))
@@ -360,14 +365,14 @@ namespace 낭
                     else if ((brackets.HasTakeProfit && request.IsPotentialStopLoss) || (brackets.HasStopLoss && request.IsPotentialTakeProfit))
                     {
                         placeRequest = false;
-                        List<낭냁> existingOrders = new List<낭냁>();
+                        List<OrderStrategy> existingOrders = new List<OrderStrategy>();
                         if (request.IsPotentialStopLoss)
                         {
                             // Adding a stop-loss next to an existing take-profit collects the
                             // take-profit strategies. The branch below does the reverse.
                             foreach (string strategyId in brackets.낒())
                             {
-                                낭냁 strategy;
+                                OrderStrategy strategy;
                                 if (this.orderStore.OpenStrategies.TryGetValue(strategyId, out strategy))
                                 {
                                     existingOrders.Add(strategy);
@@ -378,16 +383,16 @@ namespace 낭
                         {
                             foreach (string strategyId in brackets.낿())
                             {
-                                낭냁 strategy;
+                                OrderStrategy strategy;
                                 if (this.orderStore.OpenStrategies.TryGetValue(strategyId, out strategy))
                                 {
                                     existingOrders.Add(strategy);
                                 }
                             }
                         }
-                        foreach (낭냁 existingOrder in existingOrders)
+                        foreach (OrderStrategy existingOrder in existingOrders)
                         {
-                            낭냵 cancelRequest = new 낭냵
+                            OrderSymbol cancelRequest = new OrderSymbol
                             {
                                 OrderId = existingOrder.OrderId,
                                 Symbol = parameters.SymbolId
@@ -405,13 +410,13 @@ namespace 낭
                         List<낭냝> requests = CreateOrderRequests(existingOrders);
                         requests.Add(request);
                         string placeError;
-                        낭낦<낭냹> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out placeError);
+                        낭낦<StrategyIdResponse> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out placeError);
                         if (placeResult != null)
                         {
                             // The first returned message that carries a strategy id is taken as
                             // the id of the combined group and recorded on the position's
                             // brackets.
-                            string newStrategyId = placeResult.Messages.FirstOrDefault((낭냹 message) => message.StrategyId != null)?.StrategyId;
+                            string newStrategyId = placeResult.Messages.FirstOrDefault((StrategyIdResponse message) => message.StrategyId != null)?.StrategyId;
                             if (!string.IsNullOrEmpty(newStrategyId))
                             {
                                 brackets.낭(newStrategyId);
@@ -432,14 +437,14 @@ namespace 낭
             {
                 if (request != null)
                 {
-                    낭낦<낭냹> placeResult;
+                    낭낦<StrategyIdResponse> placeResult;
                     string placeError;
                     placeResult = this.client.낿(request, parameters.CancellationToken, out placeError);
                     // The returned strategy id is stored as the position's stop-loss or
                     // take-profit, so later calls can see which legs already exist.
                     if (brackets != null)
                     {
-                        string strategyId = placeResult.Messages.FirstOrDefault((낭냹 message) => message.StrategyId != null)?.StrategyId;
+                        string strategyId = placeResult.Messages.FirstOrDefault((StrategyIdResponse message) => message.StrategyId != null)?.StrategyId;
                         if (!string.IsNullOrEmpty(strategyId))
                         {
                             if (request.IsPotentialStopLoss)
@@ -483,7 +488,7 @@ namespace 낭
                 }
             }
             string error;
-            낭낦<낭냹> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out error);
+            낭낦<StrategyIdResponse> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out error);
             if (placeResult != null && placeResult.IsSuccess)
             {
                 result = TradingOperationResult.CreateSuccess(parameters.RequestId, null);
@@ -494,7 +499,7 @@ namespace 낭
             }
             return result;
         }
-        private 낭낦<낭냹> PlaceOrders(List<낭냝> requests, CancellationToken token, out string error)
+        private 낭낦<StrategyIdResponse> PlaceOrders(List<낭냝> requests, CancellationToken token, out string error)
         {
             error = null;
             // More than 9 requests are refused with an error and return null. An empty list
@@ -513,7 +518,7 @@ namespace 낭
         public override TradingOperationResult ModifyOrder(ModifyOrderRequestParameters parameters)
         {
             TradingOperationResult result = TradingOperationResult.CreateError(parameters.RequestId, a.v.낒냴());
-            낭납 order;
+            StrategyOrder order;
             MessageOpenOrder openOrder;
             if (this.orderStore.낿(parameters.OrderId, out order) && this.TryCreateOpenOrder(order, out openOrder))
             {
@@ -590,7 +595,7 @@ namespace 낭
         public override TradingOperationResult CancelOrder(CancelOrderRequestParameters parameters)
         {
             TradingOperationResult result = TradingOperationResult.CreateError(parameters.RequestId, a.v.낒냴());
-            낭냵 cancelRequest = new 낭냵
+            OrderSymbol cancelRequest = new OrderSymbol
             {
                 OrderId = parameters.OrderId,
                 Symbol = parameters.Order.Symbol.Id
@@ -622,11 +627,11 @@ namespace 낭
                 CancellationToken = parameters.CancellationToken
             });
         }
-        private void OnUpdate(낭낺 balance)
+        private void OnUpdate(AccountState balance)
         {
             // A balance is stored and pushed only when its currency is new or the comparison
             // reports a change. This avoids repeating identical account messages.
-            if (!this.balances.TryGetValue(balance.Currency, out 낭낺 existing) || !existing.낿(balance))
+            if (!this.balances.TryGetValue(balance.Currency, out AccountState existing) || !existing.낿(balance))
             {
                 this.balances[balance.Currency] = balance;
                 // The link cached by GetAccounts is reused here, so pushed updates keep the link
@@ -634,23 +639,23 @@ namespace 낭
                 base.PushMessage(CreateAccount(balance, this.accountLinks.GetValueOrDefault(balance.AccountId)));
             }
         }
-        private void OnUpdate(낭넆 update)
+        private void OnUpdate(PositionSetUpdatesResponse update)
         {
-            foreach (낭넑 positionSet in update.PositionSetUpdates)
+            foreach (PositionSet positionSet in update.PositionSetUpdates)
             {
                 this.positionTracker.낿(positionSet);
             }
         }
-        private void OnUpdate(낭냍 update)
+        private void OnUpdate(AccountOrderUpdatesResponse update)
         {
-            foreach (낭냪 orderEvent in update.OrderEvents)
+            foreach (ValratecOrderUpdateModel orderEvent in update.OrderEvents)
             {
                 MessageTrade trade;
                 if (this.TryCreateTrade(orderEvent, out trade))
                 {
                     base.PushMessage(trade);
                 }
-                낭냀 calculator;
+                PositionCalculator calculator;
                 // The trade above takes its PnL before this event is applied to the calculator, so
                 // the event is never counted into its own result.
                 if (this.pnlCalculators.낿(orderEvent.Symbol, out calculator))
@@ -659,11 +664,11 @@ namespace 낭
                 }
             }
         }
-        private void OnUpdate(낭낝 update)
+        private void OnUpdate(ParamUpdatesResponse update)
         {
             // Every changed order passes through the bracket tracker before its status is
             // examined.
-            foreach (낭납 order in this.orderStore.낿(update.ParamUpdates))
+            foreach (StrategyOrder order in this.orderStore.낿(update.ParamUpdates))
             {
                 this.bracketTracker.낿(order);
                 MessageOpenOrder openOrder = null;
@@ -721,7 +726,7 @@ namespace 낭
                 }
             }
         }
-        private void OnPositionUpdated(낭냱 position)
+        private void OnPositionUpdated(ValratecPositionsCacheEntry position)
         {
             MessageOpenPosition openPosition;
             if (!TryCreatePosition(position, out openPosition))
@@ -731,7 +736,7 @@ namespace 낭
             base.PushMessage(openPosition);
             this.bracketTracker.낿(position.PositionId, openPosition.SymbolId);
         }
-        private void OnPositionClosed(낭냱 position)
+        private void OnPositionClosed(ValratecPositionsCacheEntry position)
         {
             base.PushMessage(new MessageClosePosition
             {
@@ -750,11 +755,11 @@ namespace 낭
         {
             List<MessageTrade> trades = new List<MessageTrade>();
             CancellationToken token = parameters.CancellationToken;
-            낭넑[] positionSets;
+            PositionSet[] positionSets;
             string error;
             positionSets = this.client.낰(token, out error);
             this.LoadPositionHistory(token, string.IsNullOrEmpty(error) ? positionSets : null, null);
-            낭냪[] orderEvents = this.client.넌(token, out error);
+            ValratecOrderUpdateModel[] orderEvents = this.client.넌(token, out error);
             if (token.IsCancellationRequested)
             {
                 return trades;
@@ -764,10 +769,10 @@ namespace 낭
                 base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
                 return trades;
             }
-            foreach (낭냪 orderEvent in orderEvents)
+            foreach (ValratecOrderUpdateModel orderEvent in orderEvents)
             {
                 DateTime? transactionTime = orderEvent.TransactionTime;
-                낭냀 calculator;
+                PositionCalculator calculator;
                 if (!this.pnlCalculators.낿(orderEvent.Symbol, out calculator))
                 {
                     calculator = null;
@@ -794,7 +799,7 @@ namespace 낭
         public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters)
         {
             List<MessageOrderHistory> orders = new List<MessageOrderHistory>();
-            낭냪[] orderEvents;
+            ValratecOrderUpdateModel[] orderEvents;
             string error;
             orderEvents = this.client.냶(parameters.CancellationToken, out error);
             if (parameters.CancellationToken.IsCancellationRequested)
@@ -806,7 +811,7 @@ namespace 낭
                 base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
                 return orders;
             }
-            foreach (낭냪 orderEvent in orderEvents)
+            foreach (ValratecOrderUpdateModel orderEvent in orderEvents)
             {
                 MessageOpenOrder order;
                 // Only update events become history entries.
@@ -826,7 +831,7 @@ namespace 낭
             }
             return orders;
         }
-        private static MessageAccount CreateAccount(낭낺 balance, string link)
+        private static MessageAccount CreateAccount(AccountState balance, string link)
         {
             MessageAccount account = new MessageAccount
             {
@@ -906,7 +911,7 @@ namespace 낭
                     Value = balance.Fees
                 });
             }
-            낭냸 marginInfo = balance.MarginInfo;
+            AccountMargin marginInfo = balance.MarginInfo;
             if (marginInfo != null)
             {
                 if (marginInfo.BuyingPower != null)
@@ -948,7 +953,7 @@ namespace 낭
                 MinimumChange = 0.01
             };
         }
-        private static bool TryCreateHistoryOrder(낭냪 orderEvent, out MessageOpenOrder order)
+        private static bool TryCreateHistoryOrder(ValratecOrderUpdateModel orderEvent, out MessageOpenOrder order)
         {
             order = null;
             try
@@ -987,7 +992,7 @@ namespace 낭
             }
             return order != null;
         }
-        private bool TryCreateOpenOrder(낭납 order, out MessageOpenOrder openOrder)
+        private bool TryCreateOpenOrder(StrategyOrder order, out MessageOpenOrder openOrder)
         {
             openOrder = null;
             try
@@ -1032,7 +1037,7 @@ namespace 낭
                 // parent price.
                 if (order is 낭낷 strategyOrder)
                 {
-                    foreach (낭납 subOrder in strategyOrder.SubOrders)
+                    foreach (StrategyOrder subOrder in strategyOrder.SubOrders)
                     {
                         if (subOrder.IsTrailing)
                         {
@@ -1095,7 +1100,7 @@ namespace 낭
             }
             return openOrder != null;
         }
-        private bool TryCreateTrade(낭냪 orderEvent, out MessageTrade trade)
+        private bool TryCreateTrade(ValratecOrderUpdateModel orderEvent, out MessageTrade trade)
         {
             trade = null;
             try
@@ -1115,7 +1120,7 @@ namespace 낭
                 message.TradeId = orderEvent.OrderUpdateId;
                 message.DateTime = orderEvent.TransactionTime.GetValueOrDefault();
                 trade = message;
-                낭냀 calculator;
+                PositionCalculator calculator;
                 // Gross PnL is attached only when a calculator, the symbol and a computed value
                 // are all available.
                 if (this.pnlCalculators.낿(trade.SymbolId, out calculator) && this.TryGetSymbol(orderEvent.Symbol, out 낭넃 symbol) && calculator.낿(orderEvent, symbol, out double pnl))
@@ -1133,7 +1138,7 @@ namespace 낭
             }
             return trade != null;
         }
-        private static bool TryCreatePosition(낭냱 source, out MessageOpenPosition position)
+        private static bool TryCreatePosition(ValratecPositionsCacheEntry source, out MessageOpenPosition position)
         {
             position = null;
             // A source with an empty cache, or with no quantity or average price, yields no
@@ -1144,7 +1149,7 @@ namespace 낭
             }
             double? quantity = source.Quantity;
             double? averagePrice = source.AvgPrice;
-            낭났 first = source.Cache.FirstOrDefault<낭났>();
+            PositionEntry first = source.Cache.FirstOrDefault<PositionEntry>();
             if (quantity == null || averagePrice == null)
             {
                 return false;
@@ -1207,10 +1212,10 @@ namespace 낭
             }
             return request;
         }
-        private static List<낭냝> CreateOrderRequests(List<낭냁> orders)
+        private static List<낭냝> CreateOrderRequests(List<OrderStrategy> orders)
         {
             // Each stored strategy order is rebuilt as a plain request for re-submission.
-            return orders.Select((낭냁 order) => new 낭냝(order.Symbol, order.Account)
+            return orders.Select((OrderStrategy order) => new 낭냝(order.Symbol, order.Account)
             {
                 Duration = order.OrderDuration,
                 OrderType = order.OrderType,
@@ -1220,10 +1225,10 @@ namespace 낭
                 TriggerPrice = order.TriggerPrice
             }).ToList<낭냝>();
         }
-        private static (IList<낭낢> StopLossValue, IList<낭낢> TakeProfitValue) CreateBrackets(OrderRequestParameters ac)
+        private static (IList<PriceSettings> StopLossValue, IList<PriceSettings> TakeProfitValue) CreateBrackets(OrderRequestParameters ac)
         {
-            List<낭낢> stopLosses = new List<낭낢>();
-            List<낭낢> takeProfits = new List<낭낢>();
+            List<PriceSettings> stopLosses = new List<PriceSettings>();
+            List<PriceSettings> takeProfits = new List<PriceSettings>();
             double basePrice;
             // This is the reference price that bracket offsets are measured from. Market and
             // trailing orders use the current ask for buys and the bid for sells. Stop and
@@ -1250,14 +1255,14 @@ namespace 낭
             }
             return (StopLossValue: stopLosses, TakeProfitValue: takeProfits);
         }
-        private static 낭낢 CreateBracket(double tickSize, double basePrice, Side side, SlTpHolder holder, bool isStopLoss)
+        private static PriceSettings CreateBracket(double tickSize, double basePrice, Side side, SlTpHolder holder, bool isStopLoss)
         {
             // For an absolute holder the price is taken as given and the offset is derived. For an
             // offset holder it is the reverse. Either way, both values end up on the bracket
             // unless one is NaN.
             double price = (holder.PriceMeasurement == PriceMeasurement.Absolute) ? holder.Price : CalculateAbsolutePrice(basePrice, holder.Price, tickSize, side, isStopLoss);
             double offset = (holder.PriceMeasurement == PriceMeasurement.Offset) ? holder.Price : CalculateOffsetInTicks(basePrice, holder.Price, tickSize);
-            낭낢 bracket = new 낭낢
+            PriceSettings bracket = new PriceSettings
             {
                 IsTrailing = holder.IsTrailing
             };
@@ -1296,7 +1301,7 @@ namespace 낭
             // 101.0 for a buy take-profit.
             return (double)((decimal)basePrice + (decimal)offset * (decimal)tickSize * (decimal)(((side == Side.Sell && isStopLoss) || (side == Side.Buy && !isStopLoss)) ? 1 : -1));
         }
-        private static void AddMarginInfo(MessageAccount account, 낭낚 margin, string group)
+        private static void AddMarginInfo(MessageAccount account, MarginSnapshot margin, string group)
         {
             if (margin.MarginError != null)
             {
@@ -1396,14 +1401,14 @@ namespace 낭
                     });
                 }
             }
-            if (!날낰.TryGetValue(symbolId, out 낭낲 cached))
+            if (!날낰.TryGetValue(symbolId, out ISymbolInfo cached))
             {
                 return false;
             }
             symbol = cached as 낭넃;
             return symbol != null;
         }
-        private void LoadPositionHistory(CancellationToken token, 낭넑[] positionSets = null, 낭냪[] orderEvents = null)
+        private void LoadPositionHistory(CancellationToken token, PositionSet[] positionSets = null, ValratecOrderUpdateModel[] orderEvents = null)
         {
             // The calculators are reset first, so repeated calls from Connect and GetTrades do not
             // apply the same edits and events twice.
@@ -1411,26 +1416,26 @@ namespace 낭
             if (positionSets != null)
             {
                 // Value throws if a set has no type. Only start-of-day sets seed the calculators.
-                foreach (IGrouping<ValratecPositionSetType, 낭넑> typeGroup in positionSets.GroupBy((낭넑 positionSet) => positionSet.PositionSetType.Value))
+                foreach (IGrouping<ValratecPositionSetType, PositionSet> typeGroup in positionSets.GroupBy((PositionSet positionSet) => positionSet.PositionSetType.Value))
                 {
                     if (typeGroup.Key == ValratecPositionSetType.SOD)
                     {
                         // Symbols not yet cached are requested first, so the calculators can be
                         // built for them.
-                        IEnumerable<string> missingSymbols = typeGroup.Where(this.IsSymbolMissing).Select((낭넑 positionSet) => positionSet.Symbol);
+                        IEnumerable<string> missingSymbols = typeGroup.Where(this.IsSymbolMissing).Select((PositionSet positionSet) => positionSet.Symbol);
                         base.낿(missingSymbols, token);
-                        foreach (IGrouping<string, 낭넑> symbolGroup in typeGroup.GroupBy((낭넑 positionSet) => positionSet.Symbol))
+                        foreach (IGrouping<string, PositionSet> symbolGroup in typeGroup.GroupBy((PositionSet positionSet) => positionSet.Symbol))
                         {
-                            List<낭났> positions = symbolGroup
-                                .Where((낭넑 positionSet) => positionSet.Edits != null)
-                                .SelectMany((낭넑 positionSet) => positionSet.Edits)
-                                .Where((낭낵 edit) => edit.Position != null)
-                                .Select((낭낵 edit) => edit.Position)
+                            List<PositionEntry> positions = symbolGroup
+                                .Where((PositionSet positionSet) => positionSet.Edits != null)
+                                .SelectMany((PositionSet positionSet) => positionSet.Edits)
+                                .Where((PositionEdit edit) => edit.Position != null)
+                                .Select((PositionEdit edit) => edit.Position)
                                 .ToList();
                             // Edits are applied in ascending id order, whatever order the sets
                             // arrived in.
-                            positions.Sort((낭났 left, 낭났 right) => left.Id.CompareTo(right.Id));
-                            foreach (낭났 position in positions)
+                            positions.Sort((PositionEntry left, PositionEntry right) => left.Id.CompareTo(right.Id));
+                            foreach (PositionEntry position in positions)
                             {
                                 this.pnlCalculators.낿(symbolGroup.Key, position);
                             }
@@ -1442,16 +1447,16 @@ namespace 낭
             // starts from the opening state.
             if (orderEvents != null)
             {
-                foreach (낭냪 orderEvent in orderEvents)
+                foreach (ValratecOrderUpdateModel orderEvent in orderEvents)
                 {
-                    if (this.pnlCalculators.낿(orderEvent.Symbol, out 낭냀 calculator))
+                    if (this.pnlCalculators.낿(orderEvent.Symbol, out PositionCalculator calculator))
                     {
                         calculator.낿(orderEvent);
                     }
                 }
             }
         }
-        private bool IsSymbolMissing(낭넑 positionSet)
+        private bool IsSymbolMissing(PositionSet positionSet)
         {
             return !날낰.ContainsKey(positionSet.Symbol);
         }

@@ -3,42 +3,43 @@ using System.Linq;
 using TradingPlatform.BusinessLayer;
 using 낭;
 using a;
+using BellaVio.API.Contracts;
 
 namespace 넌;
 
-internal class BracketOrderModifyRequest : 낭냙
+internal class BracketOrderModifyRequest : StrategyChangeRequest
 {
 	public BracketOrderModifyRequest(낭냝 order)
 		: base(order)
 	{
 	}
 
-	protected override IList<낭냆> 낒(낭냝 order)
+	protected override IList<ParamUpdate> 낒(낭냝 order)
 	{
-		IList<낭냆> list = base.낒(order);
+		IList<ParamUpdate> list = base.낒(order);
 		// With a sub-order index, the order's own fields are sent as one leg at that index, and
 		// the parent-level fields and the stop-loss and take-profit lists are not sent.
 		if (order.SubOrderIndex.HasValue)
 		{
-			List<낭낢> list2 = new List<낭낢>();
+			List<PriceSettings> list2 = new List<PriceSettings>();
 			// A missing OrderTypeKind counts as the default value, so the leg is trailing only
 			// when the kind is exactly 날냉. Price falls back to the trigger price when no limit
 			// price is set.
-			list2.Add(new 낭낢
+			list2.Add(new PriceSettings
 			{
 				IsTrailing = (order.OrderTypeKind.GetValueOrDefault() == 낭넄.날냉),
 				Price = (order.Price ?? order.TriggerPrice),
 				Quantity = order.Quantity,
 				PriceOffset = order.TrailOffset
 			});
-			List<낭낢> list3 = list2;
+			List<PriceSettings> list3 = list2;
 			AddSubOrderParams(list, order.SubOrderIndex.Value, list3.First());
 		}
 		else
 		{
 			if (order.Price.HasValue)
 			{
-				list.Add(new 낭냆
+				list.Add(new ParamUpdate
 				{
 					ParamId = new string[2]
 					{
@@ -50,7 +51,7 @@ internal class BracketOrderModifyRequest : 낭냙
 			}
 			if (order.TriggerPrice.HasValue)
 			{
-				list.Add(new 낭냆
+				list.Add(new ParamUpdate
 				{
 					ParamId = new string[2]
 					{
@@ -62,7 +63,7 @@ internal class BracketOrderModifyRequest : 낭냙
 			}
 			if (order.Duration.HasValue)
 			{
-				list.Add(new 낭냆
+				list.Add(new ParamUpdate
 				{
 					ParamId = new string[2]
 					{
@@ -74,7 +75,7 @@ internal class BracketOrderModifyRequest : 낭냙
 			}
 			if (order.OrderType.HasValue)
 			{
-				list.Add(new 낭냆
+				list.Add(new ParamUpdate
 				{
 					ParamId = new string[2]
 					{
@@ -86,7 +87,7 @@ internal class BracketOrderModifyRequest : 낭냙
 			}
 			if (order.Quantity.HasValue)
 			{
-				list.Add(new 낭냆
+				list.Add(new ParamUpdate
 				{
 					ParamId = new string[2]
 					{
@@ -100,7 +101,7 @@ internal class BracketOrderModifyRequest : 낭냙
 			// take-profit indexes shift with the stop-loss count: two stop-losses and one
 			// take-profit give the take-profit index 3.
 			int num = 1;
-			foreach (낭낢 item in Enumerable.Concat(order.StopLoss, order.TakeProfit))
+			foreach (PriceSettings item in Enumerable.Concat(order.StopLoss, order.TakeProfit))
 			{
 				AddSubOrderParams(list, num, item);
 				num++;
@@ -109,13 +110,13 @@ internal class BracketOrderModifyRequest : 낭냙
 		return list;
 	}
 
-	private static void AddSubOrderParams(IList<낭냆> parameters, int index, 낭낢 subOrder)
+	private static void AddSubOrderParams(IList<ParamUpdate> parameters, int index, PriceSettings subOrder)
 	{
 		// The offset is sent only for trailing legs that carry one; a non-trailing leg's offset is
 		// ignored.
 		if (subOrder.IsTrailing && subOrder.PriceOffset.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2] { $"{v.낭냍()}{index}{v.낭냝()}", v.낼() },
 				Value = 낭냮.낿(subOrder.PriceOffset.Value)
@@ -125,7 +126,7 @@ internal class BracketOrderModifyRequest : 낭냙
 		// uses up its index.
 		if (subOrder.Price.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2] { $"{v.낭냍()}{index}{v.낭냝()}", v.낭낡() },
 				Value = 낭냮.낿(subOrder.Price.Value)
@@ -133,7 +134,7 @@ internal class BracketOrderModifyRequest : 낭냙
 		}
 		if (subOrder.Quantity.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2] { $"{v.낭냍()}{index}{v.낭냝()}", v.낭낶() },
 				Value = 낭냮.낿(subOrder.Quantity.Value)

@@ -6,6 +6,7 @@ using Newtonsoft.Json;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.BusinessLayer.Utils;
+using 낭;
 
 namespace 낒
 {
@@ -116,7 +117,7 @@ namespace 낒
             };
         }
 
-        internal static string ToOrderTypeName(this 낭납 order)
+        internal static string ToOrderTypeName(this StrategyOrder order)
         {
             return order.OrderType switch
             {

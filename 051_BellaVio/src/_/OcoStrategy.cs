@@ -1,3 +1,4 @@
+using BellaVio.API.Contracts;
 namespace 낭;
 
 using a;
@@ -63,7 +64,7 @@ internal class OcoStrategy : OrderStrategy, 낭낷 {
     }
 
     protected override bool
-        TryApplyUpdate(낭낾 naut,
+        TryApplyUpdate(StrategyEvent naut,
            out StrategyOrder order)
     {
         order = null;

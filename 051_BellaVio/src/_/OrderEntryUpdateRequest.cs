@@ -4,7 +4,7 @@ using System.Linq;
 
 namespace 낭
 {
-    internal class OrderEntryUpdateRequest : 낭냗
+    internal class OrderEntryUpdateRequest : OutgoingMessage
     {
         [JsonProperty("SOE_ID")]
         public long? SoeId { get; set; }

@@ -5,7 +5,7 @@ using a;
 
 namespace 넌;
 
-internal class OrderModifyRequest : 낭냙
+internal class OrderModifyRequest : StrategyChangeRequest
 {
 	public OrderModifyRequest(낭냝 order)
 		: base(order)
@@ -16,13 +16,13 @@ internal class OrderModifyRequest : 낭냙
 	/// Each change is a two-part id plus value, appended after the base parameters. Only fields
 	/// with a value are added, so unset fields are not sent.
 	/// </summary>
-	protected override IList<낭냆> 낒(낭냝 order)
+	protected override IList<ParamUpdate> 낒(낭냝 order)
 	{
-		IList<낭냆> parameters = base.낒(order);
+		IList<ParamUpdate> parameters = base.낒(order);
 		double? price = order.Price;
 		if (price.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2]
 				{
@@ -36,7 +36,7 @@ internal class OrderModifyRequest : 낭냙
 		price = order.TriggerPrice;
 		if (price.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2]
 				{
@@ -48,7 +48,7 @@ internal class OrderModifyRequest : 낭냙
 		}
 		if (order.Duration.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2]
 				{
@@ -60,7 +60,7 @@ internal class OrderModifyRequest : 낭냙
 		}
 		if (order.OrderType.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2]
 				{
@@ -73,7 +73,7 @@ internal class OrderModifyRequest : 낭냙
 		price = order.Quantity;
 		if (price.HasValue)
 		{
-			parameters.Add(new 낭냆
+			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2]
 				{

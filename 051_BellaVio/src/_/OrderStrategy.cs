@@ -1,3 +1,4 @@
+using BellaVio.API.Contracts;
 namespace 낭;
 
 using 낒;
@@ -18,7 +19,7 @@ internal abstract class OrderStrategy : StrategyOrder, IDisposable {
     }
 
     internal virtual bool
-        HandleUpdate(낭낾 naut,
+        HandleUpdate(StrategyEvent naut,
            out StrategyOrder os)
     {
         os = null;
@@ -50,7 +51,7 @@ internal abstract class OrderStrategy : StrategyOrder, IDisposable {
     }
 
     protected abstract bool
-        TryApplyUpdate(낭낾 update,
+        TryApplyUpdate(StrategyEvent update,
            out StrategyOrder order);
 
     public virtual void

@@ -1,5 +1,6 @@
 #nullable enable
 using System;
+using BellaVio.Models;
 
 namespace 낭;
 
@@ -18,14 +19,14 @@ internal class OrderTracker
         private set => strategyId = value;
     }
     
-    private 낭냪 lastState;
-    public 낭냪 LastState
+    private ValratecOrderUpdateModel lastState;
+    public ValratecOrderUpdateModel LastState
     {
         get => lastState;
         private set => lastState = value;
     }
 
-    public OrderTracker(string orderId, 낭냪 state)
+    public OrderTracker(string orderId, ValratecOrderUpdateModel state)
     {
         this.orderId = orderId;
         LastState = state;
@@ -40,7 +41,7 @@ internal class OrderTracker
     /// States for another order are rejected; otherwise returns true only when the state differs by
     /// Equals, and stores it either way.
     /// </summary>
-    internal bool UpdateState(낭냪 state)
+    internal bool UpdateState(ValratecOrderUpdateModel state)
     {
         if (state.OrderRecordId != OrderId)
         {

@@ -1,4 +1,5 @@
 using Newtonsoft.Json;
+using BellaVio.Models;
 
 namespace 낭
 {
@@ -6,7 +7,7 @@ namespace 낭
     /// Each request sets the inherited Message in its constructor, so the message kind is fixed by
     /// the type rather than by the caller.
     /// </summary>
-    internal class AccountTypeRequest : 낭냗
+    internal class AccountTypeRequest : OutgoingMessage
     {
         [JsonProperty("ACCOUNT")]
         public string Account { get; set; }
@@ -22,7 +23,7 @@ namespace 낭
         }
     }
 
-    internal class OrderRecordSearchRequest : 낭냗
+    internal class OrderRecordSearchRequest : OutgoingMessage
     {
         [JsonProperty("ORDER_RECORD_SEARCH")]
         public string OrderRecordSearch { get; internal set; }
@@ -37,7 +38,7 @@ namespace 낭
         }
     }
 
-    internal class AccountDataRequest : 낭냗
+    internal class AccountDataRequest : OutgoingMessage
     {
         [JsonProperty("ACCOUNT")]
         public string Account { get; set; }
@@ -48,7 +49,7 @@ namespace 낭
         }
     }
 
-    internal class AccountStateRequest : 낭냗
+    internal class AccountStateRequest : OutgoingMessage
     {
         [JsonProperty("ACCOUNT")]
         public string Account { get; set; }
@@ -62,7 +63,7 @@ namespace 낭
     /// <summary>
     /// Carries no fields of its own, so the JSON holds only what the base type serializes.
     /// </summary>
-    internal class BasicRequest : 낭냗
+    internal class BasicRequest : OutgoingMessage
     {
         public BasicRequest()
         {
@@ -70,7 +71,7 @@ namespace 낭
         }
     }
 
-    internal class StrategySelectorRequest : 낭냗
+    internal class StrategySelectorRequest : OutgoingMessage
     {
         [JsonProperty("STRATEGY_SELECTOR")]
         public StrategySelector StrategySelector { get; set; }
@@ -93,10 +94,10 @@ namespace 낭
         public bool WantsActive { get; set; }
     }
 
-    internal class OrderRequestsBatchRequest : 낭냗
+    internal class OrderRequestsBatchRequest : OutgoingMessage
     {
         [JsonProperty("ORDER_REQUESTS")]
-        public 낭냪[] OrderRequests { get; set; }
+        public ValratecOrderUpdateModel[] OrderRequests { get; set; }
 
         public OrderRequestsBatchRequest()
         {
@@ -104,10 +105,10 @@ namespace 낭
         }
     }
 
-    internal class SingleOrderRequest : 낭냗
+    internal class SingleOrderRequest : OutgoingMessage
     {
         [JsonProperty("ORDER_REQUEST")]
-        public 낭냪 OrderRequest { get; set; }
+        public ValratecOrderUpdateModel OrderRequest { get; set; }
 
         public SingleOrderRequest()
         {
@@ -119,7 +120,7 @@ namespace 낭
     /// The property is named Exchange but goes out under the key "SYMBOL"; renaming either side
     /// changes the wire format.
     /// </summary>
-    internal class MarketGroupRequest : 낭냗
+    internal class MarketGroupRequest : OutgoingMessage
     {
         [JsonProperty("SYMBOL")]
         public string Exchange { get; set; }
@@ -133,7 +134,7 @@ namespace 낭
         }
     }
 
-    internal class SymbolRequest : 낭냗
+    internal class SymbolRequest : OutgoingMessage
     {
         /// <summary>
         /// Get-only and set once in the constructor, so the symbol cannot change after the request
@@ -149,7 +150,7 @@ namespace 낭
         }
     }
 
-    internal class OptionChainRequest : 낭냗
+    internal class OptionChainRequest : OutgoingMessage
     {
         [JsonProperty("EXCH_SYM")]
         public string ExchangeSymbol { get; set; }
@@ -173,7 +174,7 @@ namespace 낭
         }
     }
 
-    internal class SymbolOrGroupRequest : 낭냗
+    internal class SymbolOrGroupRequest : OutgoingMessage
     {
         [JsonProperty("SYMBOL")]
         public string Exchange { get; set; }
@@ -187,7 +188,7 @@ namespace 낭
         }
     }
 
-    internal class SymbolSearchRequest : 낭냗
+    internal class SymbolSearchRequest : OutgoingMessage
     {
         [JsonProperty("PREFER_ACTIVE")]
         public bool PreferActive { get; set; }
@@ -207,7 +208,7 @@ namespace 낭
         }
     }
 
-    internal class UpdateRateRequest : 낭냗
+    internal class UpdateRateRequest : OutgoingMessage
     {
         /// <summary>
         /// Init-only, so the rate is fixed once the object initializer finishes.

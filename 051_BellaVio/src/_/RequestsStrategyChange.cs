@@ -3,7 +3,7 @@ using System.Linq;
 
 namespace 낭
 {
-    internal abstract class StrategyChangeRequest : 낭냗
+    internal abstract class StrategyChangeRequest : OutgoingMessage
     {
         [Newtonsoft.Json.JsonProperty("STRATEGY_ID")]
         public long? StrategyId { get; set; }

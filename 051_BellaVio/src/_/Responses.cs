@@ -1,5 +1,7 @@
 using Newtonsoft.Json;
 using System.Collections.Generic;
+using BellaVio.API.Contracts;
+using BellaVio.Data;
 
 namespace 낭
 {
@@ -7,19 +9,19 @@ namespace 낭
     /// Response types only map JSON keys; a key that is absent leaves its property null, so callers
     /// must check before use.
     /// </summary>
-    internal class SymbolSpreadsResponse : 낭냿
+    internal class SymbolSpreadsResponse : ResponseMessage
     {
         [JsonProperty("SYMBOL_SPREADS")]
         public IList<넌.넌냕> Symbols { get; set; }
     }
 
-    internal class ParamUpdatesResponse : 낭냿
+    internal class ParamUpdatesResponse : ResponseMessage
     {
         [JsonProperty("PARAM_UPDATES")]
-        public 낭낾[] ParamUpdates { get; set; }
+        public StrategyEvent[] ParamUpdates { get; set; }
     }
 
-    internal class TimeAndSalesResponse : 낭냿
+    internal class TimeAndSalesResponse : ResponseMessage
     {
         [JsonProperty("TIME_AND_SALES")]
         public IList<SymbolTrades> Result { get; set; }
@@ -35,6 +37,6 @@ namespace 낭
         /// symbols.
         /// </summary>
         [JsonProperty("TRADES")]
-        public 낭냐[] Trades { get; set; }
+        public TradeRecord[] Trades { get; set; }
     }
 }

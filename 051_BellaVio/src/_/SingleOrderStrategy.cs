@@ -1,3 +1,4 @@
+using BellaVio.API.Contracts;
 namespace 낭;
 
 using static a.v;
@@ -17,7 +18,7 @@ internal class SingleOrderStrategy : OrderStrategy {
     }
 
     protected override bool
-        TryApplyUpdate(낭낾 naut,
+        TryApplyUpdate(StrategyEvent naut,
            out StrategyOrder order)
     {
         // The strategy itself is reported when the update changes it.

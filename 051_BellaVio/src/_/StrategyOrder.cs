@@ -1,3 +1,4 @@
+using BellaVio.API.Contracts;
 namespace 낭;
 
 using 낒;
@@ -176,12 +177,12 @@ internal class StrategyOrder {
     /// orders that moved.
     /// </summary>
     public bool
-        ApplyUpdate(낭낾 naut)
+        ApplyUpdate(StrategyEvent naut)
     {
         var updated = false;
 
         switch (naut) {
-            case 낭낖 u: {
+            case SubmitInfoEvent u: {
                 // Each field is compared before being overwritten, so a repeated submit message
                 // with the same values reports no change.
                 if (u.SubmitInfo != null) {
@@ -222,7 +223,7 @@ internal class StrategyOrder {
                 break;
             }
 
-            case 낭냾 u: {
+            case OrderStatusEvent u: {
                 // Replaced and Submitted statuses are stored but never alone mark the order as
                 // changed.
                 updated |= OrderStatus != u.OrderStatus &&

@@ -1,3 +1,4 @@
+using BellaVio.API.Contracts;
 namespace 낭;
 
 using System;
@@ -40,7 +41,7 @@ internal class StrategyTracker : IDisposable
     }
 
     internal IList<StrategyOrder>
-        ProcessUpdates(낭낾[] updates)
+        ProcessUpdates(StrategyEvent[] updates)
     {
         var changed = new HashSet<StrategyOrder>();
 
@@ -67,7 +68,7 @@ internal class StrategyTracker : IDisposable
 
                 // Updates for an unknown strategy that carry no strategy info are dropped, not
                 // buffered.
-                if (update is not 낭넇 req_update) {
+                if (update is not StrategyInfoEvent req_update) {
                     continue;
                 }
 
@@ -107,7 +108,7 @@ internal class StrategyTracker : IDisposable
     }
 
     private static OrderStrategy
-        CreateStrategy(낭넇 update)
+        CreateStrategy(StrategyInfoEvent update)
     {
         OrderStrategy os;
         // Unrecognised strategy types yield null and the caller skips the update.

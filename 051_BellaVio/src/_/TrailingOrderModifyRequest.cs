@@ -14,12 +14,12 @@ internal class TrailingOrderModifyRequest : OrderModifyRequest
 	/// <summary>
 	/// Adds the trail offset after all parameters from the plain modify request.
 	/// </summary>
-	protected override IList<낭냆> 낒(낭냝 order)
+	protected override IList<ParamUpdate> 낒(낭냝 order)
 	{
-		IList<낭냆> list = base.낒(order);
+		IList<ParamUpdate> list = base.낒(order);
 		if (order.TrailOffset.HasValue)
 		{
-			list.Add(new 낭냆
+			list.Add(new ParamUpdate
 			{
 				ParamId = new string[2]
 				{

@@ -1,3 +1,4 @@
+using BellaVio.API.Contracts;
 namespace 넌;
 
 using a;
@@ -38,7 +39,7 @@ internal class TriggeredOcoStrategy : 낭.OcoStrategy {
     }
 
     protected override bool
-        TryApplyUpdate(낭낾 naut,
+        TryApplyUpdate(StrategyEvent naut,
            out 낭.StrategyOrder order)
     {
         order = null;

@@ -1,3 +1,8 @@
+using BellaVio.API.Contracts;
+using BellaVio.Contracts;
+using BellaVio.Integration;
+using BellaVio.Internal;
+using BellaVio.Models;
 namespace 낭 {
   using System;
   using System.Collections.Generic;
@@ -17,15 +22,15 @@ namespace 낭 {
     private const string PositionsUpdateTopic = "SUBSCRIBE_POSITIONS_UPDATE";
     private const string StrategyEventsUpdateTopic = "SUBSCRIBE_STRATEGY_NEVENTS_UPDATE";
 
-    private readonly 낭냭 _orderIdSource;
+    private readonly ValratecQueryLastDataResult _orderIdSource;
 
-    internal event 낭냶 BalanceUpdated;
-    internal event 낭냎 PositionSetUpdated;
-    internal event 낭낣 FillsUpdated;
-    internal event 낭냯 StrategyEventsUpdated;
+    internal event BalanceReceivedHandler BalanceUpdated;
+    internal event UpdateReceivedHandler PositionSetUpdated;
+    internal event EntityReceivedHandler FillsUpdated;
+    internal event NotificationReceivedHandler StrategyEventsUpdated;
 
-    public ValratecOrderServiceClient(낭냼 settings) : base(settings) {
-      _orderIdSource = new 낭냭(this);
+    public ValratecOrderServiceClient(ConnectionSettings settings) : base(settings) {
+      _orderIdSource = new ValratecQueryLastDataResult(this);
     }
 
     /// <summary>
@@ -44,7 +49,7 @@ namespace 낭 {
     }
 
     internal 낭냴 낒(CancellationToken cancellationToken, out string error) {
-      낭내 request = new ();
+      AccountTypeRequest request = new ();
       request.Account = 낺냋.UserName;
       request.Type = a.v.낒낥();
 
@@ -55,90 +60,90 @@ namespace 낭 {
       return result.Messages.FirstOrDefault();
     }
 
-    internal 낭냪[] 낭(CancellationToken cancellationToken, out string error) {
-      낭낯 request = new ();
+    internal ValratecOrderUpdateModel[] 낭(CancellationToken cancellationToken, out string error) {
+      OrderRecordSearchRequest request = new ();
       request.OrderRecordSearch = a.v.낒낼();
       request.Account = 낺냋.UserName;
 
-      낭낦<낭냉> result =
-        this.낿<낭냉>(request, cancellationToken);
+      낭낦<OrderHistoryResponse> result =
+        this.낿<OrderHistoryResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       // A null from 낭냮.낿 becomes an empty array, so callers never get null here.
       return
-        낭냮.낿<낭냉, 낭냪>(
+        낭냮.낿<OrderHistoryResponse, ValratecOrderUpdateModel>(
           result,
           p => p.OrderEvents
         )?.ToArray() ??
-        Array.Empty<낭냪>();
+        Array.Empty<ValratecOrderUpdateModel>();
     }
 
     /// <summary>
     /// Filters the orders from 냶 down to Filled and PartiallyFilled; a missing status counts as the
     /// enum default and is kept only if that default is one of these two.
     /// </summary>
-    internal 낭냪[] 넌(CancellationToken cancellationToken, out string error) {
+    internal ValratecOrderUpdateModel[] 넌(CancellationToken cancellationToken, out string error) {
       return
         냶(cancellationToken, out error)
           .Where(order => order.OrderStatus.GetValueOrDefault() == ValratecOrderStatus.Filled || order.OrderStatus.GetValueOrDefault() == ValratecOrderStatus.PartiallyFilled)
           .ToArray();
     }
 
-    internal 낭냪[] 냶(CancellationToken cancellationToken, out string error) {
-      낭낯 request = new ();
+    internal ValratecOrderUpdateModel[] 냶(CancellationToken cancellationToken, out string error) {
+      OrderRecordSearchRequest request = new ();
       request.OrderRecordSearch = a.v.낒냥();
       request.Account = 낺냋.UserName;
 
-      낭낦<낭냉> result =
-        this.낿<낭냉>(request, cancellationToken);
+      낭낦<OrderHistoryResponse> result =
+        this.낿<OrderHistoryResponse>(request, cancellationToken);
       error = result.FormattedError;
 
-      return 낭냮.낿<낭냉, 낭냪>(result, p => p.OrderEvents)?.ToArray() ?? Array.Empty<낭냪>();
+      return 낭냮.낿<OrderHistoryResponse, ValratecOrderUpdateModel>(result, p => p.OrderEvents)?.ToArray() ?? Array.Empty<ValratecOrderUpdateModel>();
     }
 
-    internal IList<낭냺> 냎(CancellationToken cancellationToken, out string error) {
-      낭냷 request = new ();
+    internal IList<StrategyParamsResponse> 냎(CancellationToken cancellationToken, out string error) {
+      StrategySelectorRequest request = new ();
       request.StrategySelector =
-        new 낭낟 {
+        new StrategySelector {
           TraderId = 낺냋.UserName,
           WantsActive = true,
           WantsStopped = false
         };
 
-      낭낦<낭냺> result =
-        this.낿<낭냺>(request, cancellationToken);
+      낭낦<StrategyParamsResponse> result =
+        this.낿<StrategyParamsResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       // Unlike the other fetches, Messages is read directly rather than through 낭냮.낿; a null list
       // still becomes an empty array.
-      return result.Messages?.ToArray() ?? Array.Empty<낭냺>();
+      return result.Messages?.ToArray() ?? Array.Empty<StrategyParamsResponse>();
     }
 
-    internal 낭넑[] 낰(CancellationToken cancellationToken, out string error) {
-      낭낱 request = new ();
+    internal PositionSet[] 낰(CancellationToken cancellationToken, out string error) {
+      AccountStateRequest request = new ();
       request.Account = 낺냋.UserName;
 
-      낭낦<낭넆> result =
-        this.낿<낭넆>(request, cancellationToken);
+      낭낦<PositionSetUpdatesResponse> result =
+        this.낿<PositionSetUpdatesResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       return
-        낭냮.낿<낭넆, 낭넑>(
+        낭냮.낿<PositionSetUpdatesResponse, PositionSet>(
           result,
           p => p.PositionSetUpdates
         )?.ToArray() ??
-        Array.Empty<낭넑>();
+        Array.Empty<PositionSet>();
     }
 
     internal string 낿(
       string account,
       CancellationToken cancellationToken,
       out string error) {
-      낭낪 request = new ();
+      AccountDataRequest request = new ();
       request.Account = account;
 
-      낭낦<낭냰> result =
-        this.낿<낭냰>(request, cancellationToken);
+      낭낦<UrlResponse> result =
+        this.낿<UrlResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       // Null-conditional access, so a missing result, message list or first message gives null and
@@ -147,16 +152,16 @@ namespace 낭 {
     }
 
     낭냖 낭냡.낒(CancellationToken cancellationToken, out string error) {
-      낭냓 request = new ();
+      BasicRequest request = new ();
 
-      낭낦<낭낳> result =
-        this.낿<낭낳>(request, cancellationToken);
+      낭낦<StrategyIdRangeResponse> result =
+        this.낿<StrategyIdRangeResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       return result.Messages.FirstOrDefault();
     }
 
-    internal 낭낦<낭냹> 낿(
+    internal 낭낦<StrategyIdResponse> 낿(
       낭냝 order,
       CancellationToken cancellationToken,
       out string error
@@ -194,8 +199,8 @@ namespace 낭 {
 
       // Submissions register an order handler for their request id, while subscriptions register a
       // subscription handler.
-      낭낦<낭냹> response =
-        this.낿<낭냹>(
+      낭낦<StrategyIdResponse> response =
+        this.낿<StrategyIdResponse>(
           request,
           cancellationToken,
           CreateOrderHandler
@@ -209,7 +214,7 @@ namespace 낭 {
     /// Replace path: no SoeId is taken, and the request is tied to an existing strategy by
     /// strategyId.
     /// </summary>
-    internal 낭낦<낭냿> 낿(
+    internal 낭낦<ResponseMessage> 낿(
       낭냝 order,
       long strategyId,
       CancellationToken cancellationToken,
@@ -217,7 +222,7 @@ namespace 낭 {
     ) {
       // Kind 날냍 can only be replaced when SubOrderIndex has a value; otherwise it falls into the
       // same unsupported-kind error as unknown kinds.
-      낭냙 request =
+      StrategyChangeRequest request =
         order.OrderTypeKind switch {
           낭넄.날냦 =>
             new 넌.넌냂(order),
@@ -240,8 +245,8 @@ namespace 낭 {
       }
 
       request.StrategyId = strategyId;
-      낭낦<낭냿> result =
-        this.낿<낭냿>(request, cancellationToken);
+      낭낦<ResponseMessage> result =
+        this.낿<ResponseMessage>(request, cancellationToken);
       error = result.FormattedError;
       
       return result;
@@ -250,7 +255,7 @@ namespace 낭 {
     /// <summary>
     /// Grouped submit: the whole list goes out as one request under a single SoeId.
     /// </summary>
-    internal 낭낦<낭냹> 낿(
+    internal 낭낦<StrategyIdResponse> 낿(
       List<낭냝> orders,
       CancellationToken cancellationToken,
       out string error
@@ -265,8 +270,8 @@ namespace 낭 {
           SoeId = soeId.Value
         };
 
-      낭낦<낭냹> response =
-        this.낿<낭냹>(
+      낭낦<StrategyIdResponse> response =
+        this.낿<StrategyIdResponse>(
           request,
           cancellationToken,
           CreateOrderHandler
@@ -281,18 +286,18 @@ namespace 낭 {
     /// through OrderCancelReplaceId; the result is only success or failure.
     /// </summary>
     internal bool 낿(
-      낭냵 cancelRequest,
+      OrderSymbol cancelRequest,
       CancellationToken cancellationToken,
       out string error) {
-      낭냊 request = new ();
-      request.OrderRequest = new 낭냪 {
+      SingleOrderRequest request = new ();
+      request.OrderRequest = new ValratecOrderUpdateModel {
         OrderCancelReplaceId = cancelRequest.OrderId,
         Symbol = cancelRequest.Symbol,
         RequestType = ValratecOrderRequestType.CancelRequest
       };
 
-      낭낦<낭냿> result =
-        this.낿<낭냿>(request, cancellationToken);
+      낭낦<ResponseMessage> result =
+        this.낿<ResponseMessage>(request, cancellationToken);
       error = result.FormattedError;
 
       return result.IsSuccess;
@@ -303,8 +308,8 @@ namespace 낭 {
         Account = 낺냋.UserName
       };
 
-      낭낦<낭냿> result =
-        this.낿<낭냿>(
+      낭낦<ResponseMessage> result =
+        this.낿<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -326,7 +331,7 @@ namespace 낭 {
       };
 
       var result =
-        this.낿<낭냿>(
+        this.낿<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -343,8 +348,8 @@ namespace 낭 {
         WantsStopped = false
       };
 
-      낭낦<낭냿> result =
-        this.낿<낭냿>(
+      낭낦<ResponseMessage> result =
+        this.낿<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -363,8 +368,8 @@ namespace 낭 {
         SendPrior = false
       };
 
-      낭낦<낭냿> result =
-        this.낿<낭냿>(
+      낭낦<ResponseMessage> result =
+        this.낿<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -381,28 +386,28 @@ namespace 낭 {
     /// </summary>
     protected override void 낿(JContainer message, string messageType) {
       if (messageType == a.v.낒낝()) {
-        var balanceUpdate = message.ToObject<낭넋>();
+        var balanceUpdate = message.ToObject<BalancesResponse>();
         if (balanceUpdate?.Balances == null)
           return;
 
         // One BalanceUpdated event is raised for each balance entry, not one for the whole
         // message.
-        foreach (낭낺 balance in balanceUpdate.Balances)
+        foreach (AccountState balance in balanceUpdate.Balances)
           BalanceUpdated?.Invoke(balance);
       } else if (messageType == a.v.낒낹()) {
-        var fillsUpdate = message.ToObject<낭냍>();
+        var fillsUpdate = message.ToObject<AccountOrderUpdatesResponse>();
         if (fillsUpdate == null)
           return;
 
         FillsUpdated?.Invoke(fillsUpdate);
       } else if (messageType == a.v.낒내()) {
-        var strategyUpdate = message.ToObject<낭낝>();
+        var strategyUpdate = message.ToObject<ParamUpdatesResponse>();
         if (strategyUpdate == null)
           return;
 
         StrategyEventsUpdated?.Invoke(strategyUpdate);
       } else if (messageType == a.v.낒낯()) {
-        var setUpdate = message.ToObject<낭넆>();
+        var setUpdate = message.ToObject<PositionSetUpdatesResponse>();
         if (setUpdate == null)
           return;
 
@@ -412,12 +417,12 @@ namespace 낭 {
       }
     }
 
-    protected static 낭너 CreateOrderHandler(long requestId) {
-      return new 낭냩(requestId);
+    protected static ValratecResponseWaiter CreateOrderHandler(long requestId) {
+      return new ValratecRequestIdResponseWaiter(requestId);
     }
 
-    protected static 낭너 CreateSubscriptionHandler(long requestId) {
-      return new 낭냠(requestId);
+    protected static ValratecResponseWaiter CreateSubscriptionHandler(long requestId) {
+      return new ValratecAnyResponseWaiter(requestId);
     }
   }
 }

@@ -5,6 +5,9 @@ using System.Threading;
 using Newtonsoft.Json;
 using System.Runtime.Serialization;
 using BellaVio.API;
+using BellaVio.Internal;
+using BellaVio.Models;
+using 낭;
 
 namespace BellaVio.API
 {
@@ -363,14 +366,14 @@ internal delegate void SymbolEventHandler(string symbol, Contracts.낭넊 item);
 
 namespace BellaVio.Contracts {
 #region delegates
-internal delegate void ItemsReceivedHandler(string symbol, 낭넏[] items);
+internal delegate void ItemsReceivedHandler(string symbol, DepthLevel[] items);
 internal interface IUnderlierInfo {
     string UnderlierId { get; }
     string Group { get; }
 }
-internal delegate void EntityReceivedHandler(낭냍 item);
-internal delegate void ItemReceivedHandler(string symbol, 낭넏 item);
-internal delegate void ResponseReceivedHandler(낭냪 item);
+internal delegate void EntityReceivedHandler(AccountOrderUpdatesResponse item);
+internal delegate void ItemReceivedHandler(string symbol, DepthLevel item);
+internal delegate void ResponseReceivedHandler(ValratecOrderUpdateModel item);
 internal interface ISymbolInfo {
     string SymbolId { get; }
     string BaseSymbol { get; }
@@ -380,10 +383,10 @@ internal interface ISymbolInfo {
     ValratecSymbolType SymbolType { get; }
 }
 internal interface IOrderGroup {
-    System.Collections.Generic.IList<낭납> SubOrders { get; }
+    System.Collections.Generic.IList<StrategyOrder> SubOrders { get; }
 }
 internal delegate void QuoteReceivedHandler(string symbol, IQuote quote);
-internal delegate void UpdateReceivedHandler(낭넆 item);
+internal delegate void UpdateReceivedHandler(PositionSetUpdatesResponse item);
 internal interface IOptionSymbolInfo : ISymbolInfo, IUnderlierInfo {
     double? StrikePrice { get; }
     ValratecOptionType? OptionType { get; }
@@ -421,12 +424,12 @@ internal interface IQuote {
     /// </summary>
     bool HasBidAsk { get; }
 }
-internal delegate void NotificationReceivedHandler(낭낝 item);
+internal delegate void NotificationReceivedHandler(ParamUpdatesResponse item);
 internal interface IAccountBalances {
-    낭낺[] Balances { get; }
+    AccountState[] Balances { get; }
     string AccountName { get; }
 }
-internal delegate void BalanceReceivedHandler(낭낺 balance);
+internal delegate void BalanceReceivedHandler(AccountState balance);
 /// <summary>
 /// These EnumMember values match the member names, so renaming a member changes its serialized
 /// text.

@@ -1,16 +1,17 @@
 using Newtonsoft.Json;
 using 낭;
+using BellaVio.Models;
 
 namespace BellaVio.Internal {
     /// <summary>
     /// Order events for a single account.
     /// </summary>
-    internal class AccountOrderEventsResponse : 낭냿 {
+    internal class AccountOrderEventsResponse : ResponseMessage {
 
         [JsonProperty("ACCOUNT")]
         public string Account { get; set; }
 
         [JsonProperty("ORDER_EVENTS")]
-        public 낭냪[] OrderEvents { get; set; }
+        public ValratecOrderUpdateModel[] OrderEvents { get; set; }
     }
 }

@@ -5,9 +5,9 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Balances payload. It stays null when the key is absent.
     /// </summary>
-    internal class BalancesResponse : 낭냿 {
+    internal class BalancesResponse : ResponseMessage {
 
         [JsonProperty("BALANCES")]
-        public 낭낺[] Balances { get; set; }
+        public AccountState[] Balances { get; set; }
     }
 }

@@ -6,7 +6,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Group names list.
     /// </summary>
-    internal class GroupsResponse : 낭냿 {
+    internal class GroupsResponse : ResponseMessage {
 
         [JsonProperty("GROUPS")]
         public IList<string> Groups { get; set; }

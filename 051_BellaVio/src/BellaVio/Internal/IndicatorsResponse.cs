@@ -6,7 +6,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Indicator list, with the item type given by the caller.
     /// </summary>
-    internal class IndicatorsResponse<TIndicator> : 낭냿 {
+    internal class IndicatorsResponse<TIndicator> : ResponseMessage {
 
         [JsonProperty("INDICATORS")]
         public IList<TIndicator> Indicators { get; set; }

@@ -5,7 +5,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Trades, quotes and depth updates. Any array may be null.
     /// </summary>
-    internal class MarketDataResponse : 낭냿 {
+    internal class MarketDataResponse : ResponseMessage {
 
         [JsonProperty("TRADES")]
         public 낭넊[] Trades { get; set; }
@@ -14,6 +14,6 @@ namespace BellaVio.Internal {
         public 낭낫[] Quotes { get; set; }
 
         [JsonProperty("DEPTHS")]
-        public 낭넁[] Depths { get; set; }
+        public DepthSnapshot[] Depths { get; set; }
     }
 }

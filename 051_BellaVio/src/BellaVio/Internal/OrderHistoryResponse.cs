@@ -1,14 +1,15 @@
 using Newtonsoft.Json;
 using 낭;
+using BellaVio.Models;
 
 namespace BellaVio.Internal {
     /// <summary>
     /// Order history page. Priors_Complete reports whether earlier events were included.
     /// </summary>
-    internal class OrderHistoryResponse : 낭냿 {
+    internal class OrderHistoryResponse : ResponseMessage {
 
         [JsonProperty("ORDER_EVENTS")]
-        public 낭냪[] OrderEvents { get; set; }
+        public ValratecOrderUpdateModel[] OrderEvents { get; set; }
 
         [JsonProperty("FILLS_CORRECT")]
         public string FillsCorrect { get; set; }

@@ -61,7 +61,7 @@ namespace BellaVio.Internal {
         /// Drops a tracked strategy id once its order reaches a final state. Orders without a
         /// strategy id are ignored.
         /// </summary>
-        internal void Update(낭납 order) {
+        internal void Update(StrategyOrder order) {
 
             if (!order.StrategyId.HasValue) {
 

@@ -39,7 +39,7 @@ namespace BellaVio.Internal {
         /// The lookup is keyed by the order's Symbol, not by a position id. Orders with a null
         /// symbol or no matching entry are ignored.
         /// </summary>
-        internal void Update(낭납 order) {
+        internal void Update(StrategyOrder order) {
 
             if (order.Symbol == null) {
 

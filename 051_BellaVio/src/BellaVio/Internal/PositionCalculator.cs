@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 using 낭;
+using BellaVio.Models;
 
 namespace BellaVio.Internal {
     /// <summary>
@@ -40,7 +41,7 @@ namespace BellaVio.Internal {
         /// Returns false when fill data is missing, when the fill is on the position's own side, or
         /// when there are no lots. Only an opposing fill realises profit.
         /// </summary>
-        internal bool TryCalculateRealizedPnl(낭냪 orderEvent, 낭넃 definition, out double pnl) {
+        internal bool TryCalculateRealizedPnl(ValratecOrderUpdateModel orderEvent, 낭넃 definition, out double pnl) {
 
             pnl = 0;
             if (!orderEvent.FillPrice.HasValue || !orderEvent.FillQuantity.HasValue || !orderEvent.Side.HasValue) {
@@ -61,7 +62,7 @@ namespace BellaVio.Internal {
 
         internal void Clear() => lots.Clear();
 
-        internal void Add(낭냪 orderEvent) => Add(orderEvent.FillPrice.Value, orderEvent.FillQuantity.Value, 낒.낒냅.낿(orderEvent.Side));
+        internal void Add(ValratecOrderUpdateModel orderEvent) => Add(orderEvent.FillPrice.Value, orderEvent.FillQuantity.Value, 낒.낒냅.낿(orderEvent.Side));
 
         internal void Add(double price, double qty, bool isInitial = false) => Add(price, Math.Abs(qty), qty >= 0 ? Side.Buy : Side.Sell, isInitial);
 

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using 낭;
+using BellaVio.API.Contracts;
 
 namespace BellaVio.Internal {
     /// <summary>
@@ -17,7 +18,7 @@ namespace BellaVio.Internal {
         /// A calculator is created even when the position has no price or a zero quantity, so a
         /// later TryGet finds it.
         /// </summary>
-        internal void Add(string positionKey, 낭났 position) {
+        internal void Add(string positionKey, PositionEntry position) {
 
             if (!calculators.TryGetValue(positionKey, out PositionCalculator calculator)) {
 

@@ -5,7 +5,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Wraps search results.
     /// </summary>
-    internal class SearchResponse : 낭냿 {
+    internal class SearchResponse : ResponseMessage {
 
         [JsonProperty("SEARCH_RESULTS")]
         public SearchResult SearchResult { get; set; }

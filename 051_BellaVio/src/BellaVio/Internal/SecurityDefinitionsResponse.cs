@@ -6,7 +6,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Security definitions list, which may be null.
     /// </summary>
-    internal class SecurityDefinitionsResponse : 낭냿 {
+    internal class SecurityDefinitionsResponse : ResponseMessage {
 
         [JsonProperty("SECURITY_DEFINITIONS")]
         public IList<낭넃> Definitions { get; set; }

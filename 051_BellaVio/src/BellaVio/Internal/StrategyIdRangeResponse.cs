@@ -5,7 +5,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// The range of strategy ids reserved for this client. Either bound may be missing.
     /// </summary>
-    internal class StrategyIdRangeResponse : 낭냿, 낭냖 {
+    internal class StrategyIdRangeResponse : ResponseMessage, 낭냖 {
 
         [JsonProperty("STRATEGY_ID_FROM")]
         public long? From { get; set; }

@@ -5,7 +5,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// The strategy id arrives as a string here.
     /// </summary>
-    internal class StrategyIdResponse : 낭냿 {
+    internal class StrategyIdResponse : ResponseMessage {
 
         [JsonProperty("STRATEGY_ID")]
         public string StrategyId { get; set; }

@@ -1,13 +1,14 @@
 using Newtonsoft.Json;
 using 낭;
+using BellaVio.API.Contracts;
 
 namespace BellaVio.Internal {
     /// <summary>
     /// Strategy parameter updates.
     /// </summary>
-    internal class StrategyParamsResponse : 낭냿 {
+    internal class StrategyParamsResponse : ResponseMessage {
 
         [JsonProperty("PARAM_UPDATES")]
-        public 낭낾[] StrategyParams { get; set; }
+        public StrategyEvent[] StrategyParams { get; set; }
     }
 }

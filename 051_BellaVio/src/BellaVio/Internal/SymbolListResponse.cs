@@ -6,7 +6,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Symbol list entries.
     /// </summary>
-    internal class SymbolListResponse : 낭냿 {
+    internal class SymbolListResponse : ResponseMessage {
 
         [JsonProperty("SYMBOLS")]
         public IList<넌.넌냀> Symbols { get; set; }

@@ -6,7 +6,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Symbol records list.
     /// </summary>
-    internal class SymbolsResponse : 낭냿 {
+    internal class SymbolsResponse : ResponseMessage {
 
         [JsonProperty("SYMBOLS")]
         public IList<넌.넌냤> Symbols { get; set; }

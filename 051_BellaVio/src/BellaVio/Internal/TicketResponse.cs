@@ -5,7 +5,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Carries a single ticket string.
     /// </summary>
-    internal class TicketResponse : 낭냿 {
+    internal class TicketResponse : ResponseMessage {
 
         [JsonProperty("TICKET")]
         public string Ticket { get; set; }

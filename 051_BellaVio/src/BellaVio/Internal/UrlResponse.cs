@@ -5,7 +5,7 @@ namespace BellaVio.Internal {
     /// <summary>
     /// Carries a single URL value.
     /// </summary>
-    internal class UrlResponse : 낭냿 {
+    internal class UrlResponse : ResponseMessage {
 
         [JsonProperty("URL")]
         public string URL { get; set; }
