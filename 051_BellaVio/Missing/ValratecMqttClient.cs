@@ -105,7 +105,7 @@ namespace 낭
                 return false;
             }
 
-            낭낦<ResponseMessage> ready = Send<ResponseMessage>(SubscribeOutTopic, ServerReadyId, ServerReady, token);
+            ResponseSet<ResponseMessage> ready = Send<ResponseMessage>(SubscribeOutTopic, ServerReadyId, ServerReady, token);
             error = ready.FormattedError;
             if (ready.IsSuccess)
                 subscriptionBatcher.Start();
@@ -115,7 +115,7 @@ namespace 낭
         /// <summary>Sets the server's update rate cap.</summary>
         internal bool 낿(int maxUpdatesPerSecond, CancellationToken token, out string error)
         {
-            낭낦<ResponseMessage> result = Send<ResponseMessage>(new UpdateRateRequest { MaxUpdatesPerSecond = maxUpdatesPerSecond }, token);
+            ResponseSet<ResponseMessage> result = Send<ResponseMessage>(new UpdateRateRequest { MaxUpdatesPerSecond = maxUpdatesPerSecond }, token);
             error = result.FormattedError;
             return result.IsSuccess;
         }
@@ -149,7 +149,7 @@ namespace 낭
         internal 넌.넌냤[] 낒(string group, string exchange, CancellationToken token)
         {
             var result = Send<SymbolsResponse>(new SymbolOrGroupRequest { Exchange = exchange, SymbolOrGroup = group }, token);
-            return 낭냮.낿(result, r => r.Symbols).ToArray();
+            return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
         }
 
         /// <summary>Symbol search.</summary>
@@ -163,28 +163,28 @@ namespace 낭
         internal 넌.넌냕[] 낿(string root, string exchange, CancellationToken token)
         {
             var result = Send<SymbolSpreadsResponse>(new MarketGroupRequest { Exchange = exchange, MarketGroup = root }, token);
-            return 낭냮.낿(result, r => r.Symbols).ToArray();
+            return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
         }
 
         /// <summary>Option groups of an underlier.</summary>
         internal IEnumerable<string> 낿(string underlierId, CancellationToken token)
         {
             var result = Send<GroupsResponse>(new SymbolRequest(underlierId), token);
-            return 낭냮.낿(result, r => r.Groups).ToArray();
+            return ResponseExtensions.Collect(result, r => r.Groups).ToArray();
         }
 
         /// <summary>Options of an underlier's group (near the money, calls and puts).</summary>
         internal 넌.넌냀[] 낭(string underlierId, string group, CancellationToken token)
         {
             var result = Send<SymbolListResponse>(new OptionChainRequest { ExchangeSymbol = underlierId, MarketGroup = group, OptionType = 2, NearMoney = true }, token);
-            return 낭냮.낿(result, r => r.Symbols).ToArray();
+            return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
         }
 
         /// <summary>Security definitions of the symbols.</summary>
         internal 낭넃[] 낿(IEnumerable<string> symbolIds, CancellationToken token)
         {
             var result = Send<SecurityDefinitionsResponse>(new SecurityDefinitionsRequest { Symbols = symbolIds.ToArray() }, token);
-            return 낭냮.낿(result, r => r.Definitions).ToArray();
+            return ResponseExtensions.Collect(result, r => r.Definitions).ToArray();
         }
 
         /// <summary>Tick-bar series (one per indicator label) of the last <paramref name="count"/> bars.</summary>
@@ -214,7 +214,7 @@ namespace 낭
             };
             var result = Send<TimeAndSalesResponse>(request, token, TimeSpan.FromSeconds(120), showDuration: false);
             error = result.FormattedError;
-            return 낭냮.낿(result, r => r.Result?.SelectMany(item => item.Trades ?? Array.Empty<TradeRecord>())).ToArray();
+            return ResponseExtensions.Collect(result, r => r.Result?.SelectMany(item => item.Trades ?? Array.Empty<TradeRecord>())).ToArray();
         }
 
         internal void 낭(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Quote, true);
@@ -228,7 +228,7 @@ namespace 낭
         {
             var result = Send<IndicatorsResponse<IndicatorData>>(request, token, TimeSpan.FromSeconds(120), showDuration: false);
             error = result.FormattedError;
-            return 낭냮.낿(result, r => r.Indicators).ToArray();
+            return ResponseExtensions.Collect(result, r => r.Indicators).ToArray();
         }
 
         /// <summary>
@@ -361,20 +361,20 @@ namespace 낭
         }
 
         /// <summary>Sends a request of the order-service client ValratecOrderServiceClient and collects its replies.</summary>
-        internal 낭낦<T> 낿<T>(OutgoingMessage request, CancellationToken token) where T : ResponseMessage, new() => Send<T>(request, token);
+        internal ResponseSet<T> 낿<T>(OutgoingMessage request, CancellationToken token) where T : ResponseMessage, new() => Send<T>(request, token);
 
         /// <summary>Sends a request whose replies end as the waiter made by <paramref name="createWaiter"/> decides.</summary>
-        internal 낭낦<T> 낿<T>(OutgoingMessage request, CancellationToken token, Func<long, ValratecResponseWaiter> createWaiter) where T : ResponseMessage, new()
+        internal ResponseSet<T> 낿<T>(OutgoingMessage request, CancellationToken token, Func<long, ValratecResponseWaiter> createWaiter) where T : ResponseMessage, new()
             => Send<T>(() => Publish(request), request.MId, request.Message, token, createWaiter: createWaiter);
 
-        private 낭낦<T> Send<T>(OutgoingMessage request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true) where T : ResponseMessage, new()
+        private ResponseSet<T> Send<T>(OutgoingMessage request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true) where T : ResponseMessage, new()
             => Send<T>(() => Publish(request), request.MId, request.Message, token, timeout, showDuration);
 
         /// <summary>
         /// Registers the waiter, runs the send, waits (60 s unless given) and turns the collected replies into
         /// <typeparamref name="T"/>; timeouts and failures come back as an error result.
         /// </summary>
-        private 낭낦<T> Send<T>(Action send, long id, string request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true, Func<long, ValratecResponseWaiter> createWaiter = null) where T : ResponseMessage, new()
+        private ResponseSet<T> Send<T>(Action send, long id, string request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true, Func<long, ValratecResponseWaiter> createWaiter = null) where T : ResponseMessage, new()
         {
             try
             {
@@ -385,14 +385,14 @@ namespace 낭
                 bool responded = waiter.WaitForResponse(timeout ?? TimeSpan.FromSeconds(60), token);
                 waiters.TryRemove(id, out _);
                 if (!responded)
-                    return new 낭낦<T>($"{request} server timeout");
+                    return new ResponseSet<T>($"{request} server timeout");
                 if (showDuration)
                     RoundTripTime = duration.Elapsed;
-                return new 낭낦<T>(waiter.Response.Select(item => item.ToObject<T>()).ToList());
+                return new ResponseSet<T>(waiter.Response.Select(item => item.ToObject<T>()).ToList());
             }
             catch (Exception ex)
             {
-                return new 낭낦<T>($"{request} can not send request {ex.GetBaseException().Message}");
+                return new ResponseSet<T>($"{request} can not send request {ex.GetBaseException().Message}");
             }
         }
 

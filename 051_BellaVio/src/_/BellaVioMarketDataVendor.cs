@@ -370,7 +370,7 @@ internal class BellaVioMarketDataVendor:Vendor
 					return this.LoadBarHistory(delegate(long limit)
 					{
 						string error;
-						return new ValueTuple<IndicatorData[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTime.Period.PeriodMultiplier,global::낒.낒냅.낿(historyAggregationTime.Period.BasePeriod),limit,requestParameters.CancellationToken,out error),error);
+						return new ValueTuple<IndicatorData[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTime.Period.PeriodMultiplier,global::낒.ConversionExtensions.ToHistoryPeriod(historyAggregationTime.Period.BasePeriod),limit,requestParameters.CancellationToken,out error),error);
 					},requestParameters);
 				}
 				return new List<IHistoryItem>();
@@ -416,7 +416,7 @@ internal class BellaVioMarketDataVendor:Vendor
 						Price=row.Price.Value,
 						Volume=row.Size.Value,
 						TicksLeft=ticks,
-						AggressorFlag=global::낒.낒냅.낿(row.AggressorSide)
+						AggressorFlag=global::낒.ConversionExtensions.ToAggressorFlag(row.AggressorSide)
 					});
 					lastTicks=ticks;
 				}
@@ -640,7 +640,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			base.PushMessage(new Last(symbolId,trade.Price.Value,trade.Size.Value,trade.Time)
 			{
 				TradeId=trade.TradeId,
-				AggressorFlag=global::낒.낒냅.낿(trade.AggressorSide)
+				AggressorFlag=global::낒.ConversionExtensions.ToAggressorFlag(trade.AggressorSide)
 			});
 		}
 		private void OnMarketData(string symbolId,IQuote quote)
@@ -745,7 +745,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				QuotingCurrencyAssetID = symbol.CurrencyCode,
 				NettingType=NettingType.Multiple,
 				QuotingType=SymbolQuotingType.MinUnits,
-				VariableTickList=global::낒.낒냅.낿(symbol)
+				VariableTickList=global::낒.ConversionExtensions.ToVariableTicks(symbol)
 			};
 			// In demo mode, quotes are marked as delayed by 10 minutes.
 			if(this.client.ClientSettings.IsDemo)
@@ -762,8 +762,8 @@ internal class BellaVioMarketDataVendor:Vendor
 				// Option symbols must have a strike price, because reading .Value throws when it
 				// is missing.
 				message.StrikePrice = symbol.StrikePrice.Value;
-				message.OptionSerieId = global::낒.낒냅.낿((낭낕)symbol);
-				message.OptionType = global::낒.낒냅.낿(symbol.OptionType);
+				message.OptionSerieId = global::낒.ConversionExtensions.ToGroupKey((낭낕)symbol);
+				message.OptionType = global::낒.ConversionExtensions.ToOptionType(symbol.OptionType);
 				message.UnderlierId = symbol.UnderlierId;
 				break;
 			}
@@ -789,8 +789,8 @@ internal class BellaVioMarketDataVendor:Vendor
 			MessageSymbolInfo messageSymbolInfo=new MessageSymbolInfo(option.SymbolId);
 			FillSymbolInfo(messageSymbolInfo,option);
 			messageSymbolInfo.StrikePrice=option.StrikePrice.GetValueOrDefault();
-			messageSymbolInfo.OptionSerieId=global::낒.낒냅.낿((낭낕)option);
-			messageSymbolInfo.OptionType=global::낒.낒냅.낿(option.OptionType);
+			messageSymbolInfo.OptionSerieId=global::낒.ConversionExtensions.ToGroupKey((낭낕)option);
+			messageSymbolInfo.OptionType=global::낒.ConversionExtensions.ToOptionType(option.OptionType);
 			messageSymbolInfo.UnderlierId=option.UnderlierId;
 			return messageSymbolInfo;
 		}
@@ -800,7 +800,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			// levels with the same number therefore get different ids.
 			string item = new StringBuilder().Append((level.Side.GetValueOrDefault()==BellaVio.API.ValratecDepthLevelSide.Buy)?a.v.넀():a.v.냫()).Append('_')
 				.Append(level.Level).ToString();
-			return new Level2Quote(global::낒.낒냅.낿(level.Side),symbolId,item,level.Price.GetValueOrDefault(),level.Size.GetValueOrDefault(),level.Time)
+			return new Level2Quote(global::낒.ConversionExtensions.ToQuotePriceType(level.Side),symbolId,item,level.Price.GetValueOrDefault(),level.Size.GetValueOrDefault(),level.Time)
 			{
 				ImpliedSize=level.ImpliedSize.GetValueOrDefault(),
 				Closed=level.IsClosed
@@ -845,7 +845,7 @@ internal class BellaVioMarketDataVendor:Vendor
 		}
 		private static void FillSymbolInfo(MessageSymbolInfo info,ISymbolInfo symbol)
 		{
-			info.SymbolType=global::낒.낒냅.낿(symbol.SymbolType);
+			info.SymbolType=global::낒.ConversionExtensions.ToSymbolType(symbol.SymbolType);
 			info.Description=symbol.Description;
 			info.Root=symbol.Group;
 			info.Name=symbol.BaseSymbol;

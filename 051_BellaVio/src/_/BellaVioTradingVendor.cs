@@ -410,7 +410,7 @@ namespace 낭
                         List<낭냝> requests = CreateOrderRequests(existingOrders);
                         requests.Add(request);
                         string placeError;
-                        낭낦<StrategyIdResponse> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out placeError);
+                        ResponseSet<StrategyIdResponse> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out placeError);
                         if (placeResult != null)
                         {
                             // The first returned message that carries a strategy id is taken as
@@ -437,7 +437,7 @@ namespace 낭
             {
                 if (request != null)
                 {
-                    낭낦<StrategyIdResponse> placeResult;
+                    ResponseSet<StrategyIdResponse> placeResult;
                     string placeError;
                     placeResult = this.client.낿(request, parameters.CancellationToken, out placeError);
                     // The returned strategy id is stored as the position's stop-loss or
@@ -488,7 +488,7 @@ namespace 낭
                 }
             }
             string error;
-            낭낦<StrategyIdResponse> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out error);
+            ResponseSet<StrategyIdResponse> placeResult = this.PlaceOrders(requests, parameters.CancellationToken, out error);
             if (placeResult != null && placeResult.IsSuccess)
             {
                 result = TradingOperationResult.CreateSuccess(parameters.RequestId, null);
@@ -499,7 +499,7 @@ namespace 낭
             }
             return result;
         }
-        private 낭낦<StrategyIdResponse> PlaceOrders(List<낭냝> requests, CancellationToken token, out string error)
+        private ResponseSet<StrategyIdResponse> PlaceOrders(List<낭냝> requests, CancellationToken token, out string error)
         {
             error = null;
             // More than 9 requests are refused with an error and return null. An empty list
@@ -552,7 +552,7 @@ namespace 낭
                 }
                 if (openOrder.TimeInForce != parameters.TimeInForce)
                 {
-                    request.Duration = new ValratecOrderDuration?(낒냅.낿(parameters.TimeInForce));
+                    request.Duration = new ValratecOrderDuration?(ConversionExtensions.ToOrderDuration(parameters.TimeInForce));
                 }
                 if (openOrder.TrailOffset != parameters.TrailOffset && !parameters.TrailOffset.IsNanOrDefault())
                 {
@@ -571,7 +571,7 @@ namespace 낭
                 {
                     result = TradingOperationResult.CreateError(parameters.RequestId, a.v.낒냘());
                 }
-                else if (낒냅.낿((IList<SlTpHolder>)parameters.StopLossItems, (IList<SlTpHolder>)openOrder.StopLossItems) || 낒냅.낿((IList<SlTpHolder>)parameters.TakeProfitItems, (IList<SlTpHolder>)openOrder.TakeProfitItems))
+                else if (ConversionExtensions.HasTrailingChanges((IList<SlTpHolder>)parameters.StopLossItems, (IList<SlTpHolder>)openOrder.StopLossItems) || ConversionExtensions.HasTrailingChanges((IList<SlTpHolder>)parameters.TakeProfitItems, (IList<SlTpHolder>)openOrder.TakeProfitItems))
                 {
                     result = TradingOperationResult.CreateError(parameters.RequestId, a.v.낒날());
                 }
@@ -619,7 +619,7 @@ namespace 낭
             {
                 Symbol = parameters.Position.Symbol,
                 Account = parameters.Position.Account,
-                Side = 낒냅.낿(parameters.Position.Side),
+                Side = ConversionExtensions.Opposite(parameters.Position.Side),
                 OrderTypeId = a.v.냟(),
                 Quantity = parameters.CloseQuantity,
                 SendingSource = parameters.SendingSource,
@@ -962,17 +962,17 @@ namespace 낭
                 {
                     AccountId = orderEvent.Account,
                     OrderId = orderEvent.OrderId,
-                    OrderTypeId = 낒냅.낿(orderEvent.OrderType),
-                    Status = 낒냅.낿(orderEvent.OrderStatus),
-                    Side = 낒냅.낿(orderEvent.Side)
+                    OrderTypeId = ConversionExtensions.ToOrderTypeName(orderEvent.OrderType),
+                    Status = ConversionExtensions.ToOrderStatus(orderEvent.OrderStatus),
+                    Side = ConversionExtensions.ToSide(orderEvent.Side)
                 };
                 message.TotalQuantity = orderEvent.Quantity.GetValueOrDefault();
                 message.FilledQuantity = orderEvent.FillQuantity.GetValueOrDefault();
-                message.TimeInForce = 낒냅.낿(orderEvent.TimeInForce);
+                message.TimeInForce = ConversionExtensions.ToTimeInForce(orderEvent.TimeInForce);
                 message.AverageFillPrice = orderEvent.FillAveragePrice.GetValueOrDefault();
                 message.LastUpdateTime = orderEvent.TransactionTime.GetValueOrDefault();
                 ValratecOrderStatus? status = orderEvent.OrderStatus;
-                message.OriginalStatus = status.HasValue ? 낒냅.낿(status.GetValueOrDefault()) : null;
+                message.OriginalStatus = status.HasValue ? ConversionExtensions.ToDisplayString(status.GetValueOrDefault()) : null;
                 order = message;
                 // For stop and trailing orders the event price is the trigger. Other types fall
                 // back to the fill price when no price is given.
@@ -1001,17 +1001,17 @@ namespace 낭
                 {
                     AccountId = order.Account,
                     OrderId = order.OrderId,
-                    OrderTypeId = 낒냅.낿(order),
-                    Status = 낒냅.낿(order.OrderStatus),
-                    Side = 낒냅.낿(order.OrderSide)
+                    OrderTypeId = ConversionExtensions.ToOrderTypeName(order),
+                    Status = ConversionExtensions.ToOrderStatus(order.OrderStatus),
+                    Side = ConversionExtensions.ToSide(order.OrderSide)
                 };
                 message.TotalQuantity = order.Quantity.GetValueOrDefault();
                 message.FilledQuantity = order.FillQuantity.GetValueOrDefault();
-                message.TimeInForce = 낒냅.낿(order.OrderDuration);
+                message.TimeInForce = ConversionExtensions.ToTimeInForce(order.OrderDuration);
                 message.AverageFillPrice = order.FillAveragePrice.GetValueOrDefault();
                 message.LastUpdateTime = order.Time;
                 ValratecOrderStatus? status = order.OrderStatus;
-                message.OriginalStatus = status.HasValue ? 낒냅.낿(status.GetValueOrDefault()) : null;
+                message.OriginalStatus = status.HasValue ? ConversionExtensions.ToDisplayString(status.GetValueOrDefault()) : null;
                 openOrder = message;
                 // OCO members share their strategy id as the group id, so the platform shows them
                 // as one group.
@@ -1057,7 +1057,7 @@ namespace 낭
                             // price cannot be found.
                             if (order.Price.HasValue && this.TryGetSymbol(order.Symbol, out 낭넃 symbol))
                             {
-                                VariableTick tick = 낒냅.낿(symbol).FirstOrDefault((VariableTick variableTick) => variableTick.CheckPrice(stopPrice));
+                                VariableTick tick = ConversionExtensions.ToVariableTicks(symbol).FirstOrDefault((VariableTick variableTick) => variableTick.CheckPrice(stopPrice));
                                 double? tickSize = (tick == null) ? (double?)null : new double?(tick.TickSize);
                                 if (tickSize.HasValue)
                                 {
@@ -1071,7 +1071,7 @@ namespace 낭
                             double? price = order.Price;
                             if (price.HasValue && this.TryGetSymbol(order.Symbol, out 낭넃 symbol))
                             {
-                                VariableTick tick = 낒냅.낿(symbol).FirstOrDefault((VariableTick variableTick) => variableTick.CheckPrice(price.Value));
+                                VariableTick tick = ConversionExtensions.ToVariableTicks(symbol).FirstOrDefault((VariableTick variableTick) => variableTick.CheckPrice(price.Value));
                                 double? tickSize = (tick == null) ? (double?)null : new double?(tick.TickSize);
                                 if (tickSize.HasValue)
                                 {
@@ -1113,10 +1113,10 @@ namespace 낭
                 // Value throws for events without a fill quantity. The catch logs it and no trade
                 // is produced.
                 message.Quantity = orderEvent.FillQuantity.Value;
-                message.Side = 낒냅.낿(orderEvent.Side);
+                message.Side = ConversionExtensions.ToSide(orderEvent.Side);
                 message.Price = orderEvent.FillPrice ?? orderEvent.FillAveragePrice.GetValueOrDefault();
                 message.OrderId = orderEvent.OrderRecordId;
-                message.OrderTypeId = 낒냅.낿(orderEvent.OrderType);
+                message.OrderTypeId = ConversionExtensions.ToOrderTypeName(orderEvent.OrderType);
                 message.TradeId = orderEvent.OrderUpdateId;
                 message.DateTime = orderEvent.TransactionTime.GetValueOrDefault();
                 trade = message;
@@ -1171,25 +1171,25 @@ namespace 낭
             string orderTypeId = ac.OrderTypeId;
             if (orderTypeId == a.v.냟())
             {
-                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Quantity, 낒냅.낒(ac.Side), 낒냅.낿(ac.TimeInForce));
+                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.넑())
             {
-                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Price, ac.Quantity, 낒냅.낒(ac.Side), 낒냅.낿(ac.TimeInForce));
+                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Price, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.낵())
             {
-                request = 낭냝.낒(ac.SymbolId, ac.Account.Id, ac.TriggerPrice, ac.Quantity, 낒냅.낒(ac.Side), 낒냅.낿(ac.TimeInForce));
+                request = 낭냝.낒(ac.SymbolId, ac.Account.Id, ac.TriggerPrice, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.났())
             {
-                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Price, ac.TriggerPrice, ac.Quantity, 낒냅.낒(ac.Side), 낒냅.낿(ac.TimeInForce));
+                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Price, ac.TriggerPrice, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.낕())
             {
                 // The trailing offset arrives in ticks and is sent as a price distance. For
                 // example, 4 ticks at 0.25 become 1.0.
-                request = 낭냝.낭(ac.SymbolId, ac.Account.Id, ac.TrailOffset * ac.Symbol.TickSize, ac.Quantity, 낒냅.낒(ac.Side), 낒냅.낿(ac.TimeInForce));
+                request = 낭냝.낭(ac.SymbolId, ac.Account.Id, ac.TrailOffset * ac.Symbol.TickSize, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else
             {

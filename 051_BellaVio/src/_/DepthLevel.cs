@@ -2,6 +2,7 @@
 
 using System;
 using BellaVio.API;
+using BellaVio.Internal;
 using Newtonsoft.Json;
 
 namespace 낭;
@@ -36,7 +37,7 @@ internal class DepthLevel
     [JsonProperty("ACTION")]
     public ValratecDepthAction? Action { get; set; }
 
-    public DateTime Time => 낭냮.낿(RawTime);
+    public DateTime Time => ResponseExtensions.ToDateTime(RawTime);
     /// <summary>
     /// A level is closed when its action is Delete, or when the price was sent as null.
     /// </summary>

@@ -1,5 +1,6 @@
 #nullable enable
 using System;
+using BellaVio.Internal;
 using Newtonsoft.Json;
 
 namespace 낭;
@@ -30,7 +31,7 @@ internal class MarginSnapshot
     public bool IsEstimated { get; set; }
 
     /// <summary>
-    /// Converted by 낭냮.낿 on every read, including when RawAsOfTime is null.
+    /// Converted by ResponseExtensions.ToDateTime on every read, including when RawAsOfTime is null.
     /// </summary>
-    public DateTime AsOfTime => 낭냮.낿(RawAsOfTime);
+    public DateTime AsOfTime => ResponseExtensions.ToDateTime(RawAsOfTime);
 }

@@ -27,7 +27,7 @@ internal abstract class OrderStrategy : StrategyOrder, IDisposable {
         // The completion property marks the strategy done only when its value parses to exactly
         // 100; anything else clears the flag and is never reported as an order change.
         if (naut.PropertyId == 낒넊()) {
-            IsDone = naut.Value.ToString().낿() == 100D;
+            IsDone = naut.Value.ToString().ToNullableDouble() == 100D;
         } else {
             return TryApplyUpdate(naut, out os);
         }
@@ -75,23 +75,23 @@ internal abstract class OrderStrategy : StrategyOrder, IDisposable {
             // parse fall back to the single-order kind.
             if (update.Parameters[i] == orderType &&
                 update.Parameters[i + 1] != 낒냃()) {
-                order.Kind = update.Parameters[i + 1].낿<낭넄>(낭넄.날냦);
+                order.Kind = update.Parameters[i + 1].ParseOrDefault<낭넄>(낭넄.날냦);
             }
 
             if (update.Parameters[i] == orderType + 낒냒()) {
                 order.Account = update.Parameters[i + 1];
             } else if (update.Parameters[i] == orderType + 낒넇()) {
-                order.TriggerPrice = update.Parameters[i + 1].낿();
+                order.TriggerPrice = update.Parameters[i + 1].ToNullableDouble();
             } else if (update.Parameters[i] == orderType + 낒냾()) {
-                order.OrderDuration = update.Parameters[i + 1].낿(ValratecOrderDuration.Invalid);
+                order.OrderDuration = update.Parameters[i + 1].ParseOrDefault(ValratecOrderDuration.Invalid);
             } else if (update.Parameters[i] == orderType + 낒낖()) {
-                order.OrderSide = update.Parameters[i + 1].낿(ValratecOrderSide.Invalid);
+                order.OrderSide = update.Parameters[i + 1].ParseOrDefault(ValratecOrderSide.Invalid);
             } else if (update.Parameters[i] == orderType + 낒넃()) {
-                order.OrderType = update.Parameters[i + 1].낿(ValratecOrderType.Invalid);
+                order.OrderType = update.Parameters[i + 1].ParseOrDefault(ValratecOrderType.Invalid);
             } else if (update.Parameters[i] == orderType + 낒냔()) {
-                order.Price = update.Parameters[i + 1].낿();
+                order.Price = update.Parameters[i + 1].ToNullableDouble();
             } else if (update.Parameters[i] == orderType + 낒냦()) {
-                order.Quantity = update.Parameters[i + 1].낿();
+                order.Quantity = update.Parameters[i + 1].ToNullableDouble();
             } else if (update.Parameters[i] == orderType + 낒냳()) {
                 order.Symbol = update.Parameters[i + 1];
             }

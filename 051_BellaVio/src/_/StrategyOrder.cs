@@ -245,7 +245,7 @@ internal class StrategyOrder {
                     case var _ when naut.PropertyId == v.넉():
                         // Values that do not parse are ignored and leave the previous value in
                         // place.
-                        if (naut.Value.ToString().낿() is { } fillPrice) {
+                        if (naut.Value.ToString().ToNullableDouble() is { } fillPrice) {
                             updated |= FillAveragePrice != fillPrice;
                             FillAveragePrice = fillPrice;
                         }
@@ -253,7 +253,7 @@ internal class StrategyOrder {
                         break;
 
                     case var _ when naut.PropertyId == v.낥():
-                        if (naut.Value.ToString().낿() is { } fill) {
+                        if (naut.Value.ToString().ToNullableDouble() is { } fill) {
                             updated |= FillQuantity != fill;
                             FillQuantity = fill;
                         }
@@ -261,7 +261,7 @@ internal class StrategyOrder {
                         break;
 
                     case var _ when naut.PropertyId == v.낼():
-                        if (naut.Value.ToString().낿() is { } trailingPrice) {
+                        if (naut.Value.ToString().ToNullableDouble() is { } trailingPrice) {
                             updated |= TrailAmount != trailingPrice;
                             TrailAmount = trailingPrice;
                         }

@@ -53,7 +53,7 @@ namespace 낭 {
       request.Account = 낺냋.UserName;
       request.Type = a.v.낒낥();
 
-      낭낦<넌.넌낣> result =
+      ResponseSet<넌.넌낣> result =
         this.낿<넌.넌낣>(request, cancellationToken);
       error = result.FormattedError;
 
@@ -65,13 +65,13 @@ namespace 낭 {
       request.OrderRecordSearch = a.v.낒낼();
       request.Account = 낺냋.UserName;
 
-      낭낦<OrderHistoryResponse> result =
+      ResponseSet<OrderHistoryResponse> result =
         this.낿<OrderHistoryResponse>(request, cancellationToken);
       error = result.FormattedError;
 
-      // A null from 낭냮.낿 becomes an empty array, so callers never get null here.
+      // A null from ResponseExtensions.Collect becomes an empty array, so callers never get null here.
       return
-        낭냮.낿<OrderHistoryResponse, ValratecOrderUpdateModel>(
+        ResponseExtensions.Collect<OrderHistoryResponse, ValratecOrderUpdateModel>(
           result,
           p => p.OrderEvents
         )?.ToArray() ??
@@ -94,11 +94,11 @@ namespace 낭 {
       request.OrderRecordSearch = a.v.낒냥();
       request.Account = 낺냋.UserName;
 
-      낭낦<OrderHistoryResponse> result =
+      ResponseSet<OrderHistoryResponse> result =
         this.낿<OrderHistoryResponse>(request, cancellationToken);
       error = result.FormattedError;
 
-      return 낭냮.낿<OrderHistoryResponse, ValratecOrderUpdateModel>(result, p => p.OrderEvents)?.ToArray() ?? Array.Empty<ValratecOrderUpdateModel>();
+      return ResponseExtensions.Collect<OrderHistoryResponse, ValratecOrderUpdateModel>(result, p => p.OrderEvents)?.ToArray() ?? Array.Empty<ValratecOrderUpdateModel>();
     }
 
     internal IList<StrategyParamsResponse> 냎(CancellationToken cancellationToken, out string error) {
@@ -110,11 +110,11 @@ namespace 낭 {
           WantsStopped = false
         };
 
-      낭낦<StrategyParamsResponse> result =
+      ResponseSet<StrategyParamsResponse> result =
         this.낿<StrategyParamsResponse>(request, cancellationToken);
       error = result.FormattedError;
 
-      // Unlike the other fetches, Messages is read directly rather than through 낭냮.낿; a null list
+      // Unlike the other fetches, Messages is read directly rather than through ResponseExtensions.Collect; a null list
       // still becomes an empty array.
       return result.Messages?.ToArray() ?? Array.Empty<StrategyParamsResponse>();
     }
@@ -123,12 +123,12 @@ namespace 낭 {
       AccountStateRequest request = new ();
       request.Account = 낺냋.UserName;
 
-      낭낦<PositionSetUpdatesResponse> result =
+      ResponseSet<PositionSetUpdatesResponse> result =
         this.낿<PositionSetUpdatesResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       return
-        낭냮.낿<PositionSetUpdatesResponse, PositionSet>(
+        ResponseExtensions.Collect<PositionSetUpdatesResponse, PositionSet>(
           result,
           p => p.PositionSetUpdates
         )?.ToArray() ??
@@ -142,7 +142,7 @@ namespace 낭 {
       AccountDataRequest request = new ();
       request.Account = account;
 
-      낭낦<UrlResponse> result =
+      ResponseSet<UrlResponse> result =
         this.낿<UrlResponse>(request, cancellationToken);
       error = result.FormattedError;
 
@@ -154,14 +154,14 @@ namespace 낭 {
     낭냖 낭냡.낒(CancellationToken cancellationToken, out string error) {
       BasicRequest request = new ();
 
-      낭낦<StrategyIdRangeResponse> result =
+      ResponseSet<StrategyIdRangeResponse> result =
         this.낿<StrategyIdRangeResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       return result.Messages.FirstOrDefault();
     }
 
-    internal 낭낦<StrategyIdResponse> 낿(
+    internal ResponseSet<StrategyIdResponse> 낿(
       낭냝 order,
       CancellationToken cancellationToken,
       out string error
@@ -199,7 +199,7 @@ namespace 낭 {
 
       // Submissions register an order handler for their request id, while subscriptions register a
       // subscription handler.
-      낭낦<StrategyIdResponse> response =
+      ResponseSet<StrategyIdResponse> response =
         this.낿<StrategyIdResponse>(
           request,
           cancellationToken,
@@ -214,7 +214,7 @@ namespace 낭 {
     /// Replace path: no SoeId is taken, and the request is tied to an existing strategy by
     /// strategyId.
     /// </summary>
-    internal 낭낦<ResponseMessage> 낿(
+    internal ResponseSet<ResponseMessage> 낿(
       낭냝 order,
       long strategyId,
       CancellationToken cancellationToken,
@@ -245,7 +245,7 @@ namespace 낭 {
       }
 
       request.StrategyId = strategyId;
-      낭낦<ResponseMessage> result =
+      ResponseSet<ResponseMessage> result =
         this.낿<ResponseMessage>(request, cancellationToken);
       error = result.FormattedError;
       
@@ -255,7 +255,7 @@ namespace 낭 {
     /// <summary>
     /// Grouped submit: the whole list goes out as one request under a single SoeId.
     /// </summary>
-    internal 낭낦<StrategyIdResponse> 낿(
+    internal ResponseSet<StrategyIdResponse> 낿(
       List<낭냝> orders,
       CancellationToken cancellationToken,
       out string error
@@ -270,7 +270,7 @@ namespace 낭 {
           SoeId = soeId.Value
         };
 
-      낭낦<StrategyIdResponse> response =
+      ResponseSet<StrategyIdResponse> response =
         this.낿<StrategyIdResponse>(
           request,
           cancellationToken,
@@ -296,7 +296,7 @@ namespace 낭 {
         RequestType = ValratecOrderRequestType.CancelRequest
       };
 
-      낭낦<ResponseMessage> result =
+      ResponseSet<ResponseMessage> result =
         this.낿<ResponseMessage>(request, cancellationToken);
       error = result.FormattedError;
 
@@ -308,7 +308,7 @@ namespace 낭 {
         Account = 낺냋.UserName
       };
 
-      낭낦<ResponseMessage> result =
+      ResponseSet<ResponseMessage> result =
         this.낿<ResponseMessage>(
           request,
           cancellationToken,
@@ -348,7 +348,7 @@ namespace 낭 {
         WantsStopped = false
       };
 
-      낭낦<ResponseMessage> result =
+      ResponseSet<ResponseMessage> result =
         this.낿<ResponseMessage>(
           request,
           cancellationToken,
@@ -368,7 +368,7 @@ namespace 낭 {
         SendPrior = false
       };
 
-      낭낦<ResponseMessage> result =
+      ResponseSet<ResponseMessage> result =
         this.낿<ResponseMessage>(
           request,
           cancellationToken,

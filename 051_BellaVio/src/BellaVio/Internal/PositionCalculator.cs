@@ -48,11 +48,11 @@ namespace BellaVio.Internal {
 
                 return false;
             }
-            if (낒.낒냅.낿(orderEvent.Side) == Side || lots.Count == 0) {
+            if (낒.ConversionExtensions.ToSide(orderEvent.Side) == Side || lots.Count == 0) {
 
                 return false;
             }
-            VariableTick tick = 낒.낒냅.낿(definition).First();
+            VariableTick tick = 낒.ConversionExtensions.ToVariableTicks(definition).First();
             // Converts a price move into money. For example, TickCost 12.5 over TickSize 0.25
             // gives 50 per point. A 2-point move on 3 lots long then gives 300.
             double tickValue = tick.TickCost / tick.TickSize;
@@ -62,7 +62,7 @@ namespace BellaVio.Internal {
 
         internal void Clear() => lots.Clear();
 
-        internal void Add(ValratecOrderUpdateModel orderEvent) => Add(orderEvent.FillPrice.Value, orderEvent.FillQuantity.Value, 낒.낒냅.낿(orderEvent.Side));
+        internal void Add(ValratecOrderUpdateModel orderEvent) => Add(orderEvent.FillPrice.Value, orderEvent.FillQuantity.Value, 낒.ConversionExtensions.ToSide(orderEvent.Side));
 
         internal void Add(double price, double qty, bool isInitial = false) => Add(price, Math.Abs(qty), qty >= 0 ? Side.Buy : Side.Sell, isInitial);
 

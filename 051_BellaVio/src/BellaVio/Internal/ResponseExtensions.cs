@@ -28,7 +28,7 @@ namespace BellaVio.Internal {
         /// Flattens the items from every message into one list. Null messages or null selector
         /// results add nothing, and an empty list is returned instead of null.
         /// </summary>
-        internal static IList<TResult> Collect<TMessage, TResult>(this 낭낦<TMessage> response, Func<TMessage, IEnumerable<TResult>> selector) where TMessage : ResponseMessage, new() {
+        internal static IList<TResult> Collect<TMessage, TResult>(this ResponseSet<TMessage> response, Func<TMessage, IEnumerable<TResult>> selector) where TMessage : ResponseMessage, new() {
 
             List<TResult> results = new List<TResult>();
             if (response.Messages == null) {
