@@ -8,15 +8,6 @@ using 낭;
 
 namespace 넌
 {
-    /// <summary>A search hit or exchange symbol (the part's ExchangeSymbol).</summary>
-    internal class 넌냶 : BellaVio.API.Symbols.ExchangeSymbol { }
-
-    /// <summary>A futures contract (the part's FuturesSymbol).</summary>
-    internal class 넌냤 : BellaVio.API.Symbols.FuturesSymbol { }
-
-    /// <summary>A futures spread (the part's FutureSpreadSymbol).</summary>
-    internal class 넌냕 : BellaVio.API.Symbols.FutureSpreadSymbol { }
-
     /// <summary>An option of a chain (the part's OptionSymbol).</summary>
     internal class 넌냀 : BellaVio.API.Symbols.OptionSymbol, 낭.낭냒 { }
 }
@@ -42,9 +33,6 @@ namespace 낭
 
 namespace BellaVio.Contracts
 {
-    /// <summary>A trade of the market-data stream (the part's TradeRecord).</summary>
-    internal class 낭넊 : global::BellaVio.Data.TradeRecord { }
-
     /// <summary>A quote/statistics update of the market-data stream (the part's ValratecMarketPriceModel).</summary>
     internal class 낭낫 : global::BellaVio.Models.ValratecMarketPriceModel, IQuote { }
 }
@@ -63,12 +51,6 @@ namespace BellaVio.API.Contracts
 
 namespace 낒
 {
-    /// <summary>Trade handler (the part's SymbolEventHandler) under its Hangul name.</summary>
-    internal delegate void 낒낮(string symbolId, BellaVio.Contracts.낭넊 trade);
-
-    /// <summary>Statistics handler (the part's SymbolUpdateHandler) under its Hangul name.</summary>
-    internal delegate void 낒낞(string symbolId, BellaVio.Contracts.낭낫 update, bool isSnapshot);
-
     /// <summary>
     /// The exchanges and their futures groups that GetSymbols lists. The table's data is not in the repository; it
     /// starts empty and is filled by whoever runs the vendor.

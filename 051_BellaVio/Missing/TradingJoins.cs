@@ -66,7 +66,7 @@ namespace 낭
     }
 
     /// <summary>Subscription to the account's balance updates.</summary>
-    internal class 낭나 : OutgoingMessage
+    internal class AccountBalanceSubscription : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }
@@ -74,7 +74,7 @@ namespace 낭
         [JsonProperty("ACCOUNT")]
         public string Account { get; set; }
 
-        public 낭나(bool subscribe)
+        public AccountBalanceSubscription(bool subscribe)
         {
             Message = "SUBSCRIBE_ACCOUNT_BALANCE_UPDATE";
             Subscribe = subscribe;
@@ -82,7 +82,7 @@ namespace 낭
     }
 
     /// <summary>Subscription to the accounts' fills.</summary>
-    internal class 낭넍 : OutgoingMessage
+    internal class FillsSubscription : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }
@@ -93,7 +93,7 @@ namespace 낭
         [JsonProperty("SEND_PRIOR")]
         public bool SendPrior { get; set; }
 
-        public 낭넍(bool subscribe)
+        public FillsSubscription(bool subscribe)
         {
             Message = "SUBSCRIBE_FILLS_UPDATE";
             Subscribe = subscribe;
@@ -101,7 +101,7 @@ namespace 낭
     }
 
     /// <summary>Subscription to the accounts' position sets.</summary>
-    internal class 낭낮 : OutgoingMessage
+    internal class PositionsSubscription : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }
@@ -112,7 +112,7 @@ namespace 낭
         [JsonProperty("SEND_PRIOR")]
         public bool SendPrior { get; set; }
 
-        public 낭낮(bool subscribe)
+        public PositionsSubscription(bool subscribe)
         {
             Message = "SUBSCRIBE_POSITIONS_UPDATE";
             Subscribe = subscribe;
@@ -172,9 +172,6 @@ namespace 낭
 
 namespace 넌
 {
-    /// <summary>An account's balances reply (the part's AccountBalances).</summary>
-    internal class 넌낣 : BellaVio.Models.AccountBalances { }
-
     /// <summary>Submission of a single order.</summary>
     internal class 넌낤 : OrderPlaceRequest { public 넌낤(낭냝 order) : base(order) { } }
 
@@ -209,7 +206,7 @@ namespace 넌
     internal class 넌낙 : TrailingOrderModifyRequest { public 넌낙(낭냝 order) : base(order) { } }
 
     /// <summary>Subscription to the trader's strategy events.</summary>
-    internal class 넌낿 : OutgoingMessage
+    internal class StrategyEventsSubscription : OutgoingMessage
     {
         [JsonProperty("SUBSCRIBE")]
         public bool Subscribe { get; set; }
@@ -223,7 +220,7 @@ namespace 넌
         [JsonProperty("WANTS_STOPPED")]
         public bool WantsStopped { get; set; }
 
-        public 넌낿(bool subscribe)
+        public StrategyEventsSubscription(bool subscribe)
         {
             Message = "SUBSCRIBE_STRATEGY_NEVENTS_UPDATE";
             Subscribe = subscribe;

@@ -12,6 +12,8 @@ using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using BellaVio.Contracts;
 using BellaVio.Data;
+using BellaVio.API.Symbols;
+using BellaVio.Handlers;
 
 namespace 낭
 {
@@ -42,11 +44,11 @@ namespace 낭
         private readonly ValratecUnsubscribeManager subscriptionBatcher;
         private IMqttClient client;
 
-        private event 낒.낒낮 TradeReceived;
+        private event SymbolEventHandler TradeReceived;
         private event QuoteReceivedHandler QuoteReceived;
         private event ItemsReceivedHandler DepthSnapshotReceived;
         private event ItemReceivedHandler DepthLevelReceived;
-        private event 낒.낒낞 StatisticsReceived;
+        private event SymbolUpdateHandler StatisticsReceived;
 
         public ValratecMqttClient(ConnectionSettings settings)
         {
@@ -63,16 +65,16 @@ namespace 낭
 
         public TimeSpan RoundTripTime { get; internal set; }
 
-        internal void 낿(낒.낒낮 handler) => TradeReceived += handler;
-        internal void 낒(낒.낒낮 handler) => TradeReceived -= handler;
+        internal void 낿(SymbolEventHandler handler) => TradeReceived += handler;
+        internal void 낒(SymbolEventHandler handler) => TradeReceived -= handler;
         internal void 낿(QuoteReceivedHandler handler) => QuoteReceived += handler;
         internal void 낒(QuoteReceivedHandler handler) => QuoteReceived -= handler;
         internal void 낿(ItemsReceivedHandler handler) => DepthSnapshotReceived += handler;
         internal void 낒(ItemsReceivedHandler handler) => DepthSnapshotReceived -= handler;
         internal void 낿(ItemReceivedHandler handler) => DepthLevelReceived += handler;
         internal void 낒(ItemReceivedHandler handler) => DepthLevelReceived -= handler;
-        internal void 낿(낒.낒낞 handler) => StatisticsReceived += handler;
-        internal void 낒(낒.낒낞 handler) => StatisticsReceived -= handler;
+        internal void 낿(SymbolUpdateHandler handler) => StatisticsReceived += handler;
+        internal void 낒(SymbolUpdateHandler handler) => StatisticsReceived -= handler;
 
         /// <summary>Connects, subscribes to the out-topic and waits for SERVER_READY.</summary>
         public virtual bool 낿(CancellationToken token, out string error)
@@ -146,7 +148,7 @@ namespace 낭
         }
 
         /// <summary>Futures of an exchange's group.</summary>
-        internal 넌.넌냤[] 낒(string group, string exchange, CancellationToken token)
+        internal FuturesSymbol[] 낒(string group, string exchange, CancellationToken token)
         {
             var result = Send<SymbolsResponse>(new SymbolOrGroupRequest { Exchange = exchange, SymbolOrGroup = group }, token);
             return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
@@ -160,7 +162,7 @@ namespace 낭
         }
 
         /// <summary>Spreads of a market group.</summary>
-        internal 넌.넌냕[] 낿(string root, string exchange, CancellationToken token)
+        internal FutureSpreadSymbol[] 낿(string root, string exchange, CancellationToken token)
         {
             var result = Send<SymbolSpreadsResponse>(new MarketGroupRequest { Exchange = exchange, MarketGroup = root }, token);
             return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
@@ -343,7 +345,7 @@ namespace 낭
                     first = quotedSymbols.Add(quote.SymbolId);
                 StatisticsReceived?.Invoke(quote.SymbolId, quote, first);
             }
-            foreach (낭넊 trade in update.Trades ?? Array.Empty<낭넊>())
+            foreach (TradeRecord trade in update.Trades ?? Array.Empty<TradeRecord>())
             {
                 if (IsSubscribed(trade.SymbolId, ValratecSubscriptionType.Last))
                     TradeReceived?.Invoke(trade.SymbolId, trade);

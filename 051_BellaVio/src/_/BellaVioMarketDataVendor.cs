@@ -8,6 +8,8 @@ using TradingPlatform.BusinessLayer.Integration;
 using BellaVio.Contracts;
 using BellaVio.Data;
 using BellaVio.Internal;
+using BellaVio.API.Symbols;
+using BellaVio.Handlers;
 
 namespace 낭{
 internal class BellaVioMarketDataVendor:Vendor
@@ -60,11 +62,11 @@ internal class BellaVioMarketDataVendor:Vendor
 			{
 				// Each handler kind is registered here and removed in Disconnect with a matching
 				// delegate of the same type. The two lists must stay in step.
-				this.client.낿(new 낒.낒낮(this.OnMarketData));
+				this.client.낿(new SymbolEventHandler(this.OnMarketData));
 				this.client.낿(new QuoteReceivedHandler(this.OnMarketData));
 				this.client.낿(new ItemsReceivedHandler(this.OnMarketData));
 				this.client.낿(new ItemReceivedHandler(this.OnMarketData));
-				this.client.낿(new 낒.낒낞(this.OnMarketData));
+				this.client.낿(new SymbolUpdateHandler(this.OnMarketData));
 			}
 			base.OnConnected(token);
 		}
@@ -72,11 +74,11 @@ internal class BellaVioMarketDataVendor:Vendor
 		{
 			if(this.client!=null)
 			{
-				this.client.낒(new 낒.낒낮(this.OnMarketData));
+				this.client.낒(new SymbolEventHandler(this.OnMarketData));
 				this.client.낒(new QuoteReceivedHandler(this.OnMarketData));
 				this.client.낒(new ItemsReceivedHandler(this.OnMarketData));
 				this.client.낒(new ItemReceivedHandler(this.OnMarketData));
-				this.client.낒(new 낒.낒낞(this.OnMarketData));
+				this.client.낒(new SymbolUpdateHandler(this.OnMarketData));
 				this.client.낿();
 			}
 			// The caches are cleared so a reconnect builds them again and repeats the exchange and
@@ -124,10 +126,10 @@ internal class BellaVioMarketDataVendor:Vendor
 				{
 					foreach(string group in kv.Value)
 					{
-						넌.넌냤[] futures=this.client.낒(group,kv.Key,token);
+						FuturesSymbol[] futures=this.client.낒(group,kv.Key,token);
 						if(futures!=null)
 						{
-							foreach(넌.넌냤 future in futures)
+							foreach(FuturesSymbol future in futures)
 							{
 								future.Exchange=kv.Key;
 								list.Add(future.SymbolId);
@@ -167,7 +169,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				// empty liquid list gives no results.
 				if(result.LiquidSymbolInfos!=null)
 				{
-					foreach(넌.넌냶 info in result.LiquidSymbolInfos)
+					foreach(ExchangeSymbol info in result.LiquidSymbolInfos)
 					{
 						this.AddExchange(info.Exchange);
 						list.Add(CreateSymbolInfo(info));
@@ -175,7 +177,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				}
 				else if(result.SymbolInfos!=null)
 				{
-					foreach(넌.넌냶 info in result.SymbolInfos)
+					foreach(ExchangeSymbol info in result.SymbolInfos)
 					{
 						this.AddExchange(info.Exchange);
 						list.Add(CreateSymbolInfo(info));
@@ -187,18 +189,18 @@ internal class BellaVioMarketDataVendor:Vendor
 		public override IList<MessageSymbolInfo> GetFutureContracts(GetFutureContractsRequestParameters requestParameters)
 		{
 			List<MessageSymbolInfo> list=new List<MessageSymbolInfo>();
-			List<넌.넌냤> list2=new List<넌.넌냤>();
-			넌.넌냤[] array=this.client.낒(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
+			List<FuturesSymbol> list2=new List<FuturesSymbol>();
+			FuturesSymbol[] array=this.client.낒(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
 			if(array!=null)
 			{
 				list2.AddRange(array);
 			}
-			넌.넌냕[] array2=this.client.낿(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
+			FutureSpreadSymbol[] array2=this.client.낿(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
 			if(array2!=null)
 			{
 				list2.AddRange(array2);
 			}
-			foreach(넌.넌냤 future in list2)
+			foreach(FuturesSymbol future in list2)
 			{
 				if(future.Exchange==null)
 				{
@@ -635,7 +637,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				break;
 			}
 		}
-		private void OnMarketData(string symbolId,낭넊 trade)
+		private void OnMarketData(string symbolId,TradeRecord trade)
 		{
 			base.PushMessage(new Last(symbolId,trade.Price.Value,trade.Size.Value,trade.Time)
 			{
@@ -769,13 +771,13 @@ internal class BellaVioMarketDataVendor:Vendor
 			}
 			return message;
 		}
-		private static MessageSymbolInfo CreateSymbolInfo(넌.넌냶 info)
+		private static MessageSymbolInfo CreateSymbolInfo(ExchangeSymbol info)
 		{
 			MessageSymbolInfo messageSymbolInfo=new MessageSymbolInfo(info.SymbolId);
 			FillSymbolInfo(messageSymbolInfo,info);
 			return messageSymbolInfo;
 		}
-		private static MessageSymbolInfo CreateSymbolInfo(넌.넌냤 future)
+		private static MessageSymbolInfo CreateSymbolInfo(FuturesSymbol future)
 		{
 			MessageSymbolInfo messageSymbolInfo=new MessageSymbolInfo(future.SymbolId)
 			{

@@ -2,6 +2,7 @@ using Newtonsoft.Json;
 using System.Collections.Generic;
 using BellaVio.API.Contracts;
 using BellaVio.Data;
+using BellaVio.API.Symbols;
 
 namespace 낭
 {
@@ -12,7 +13,7 @@ namespace 낭
     internal class SymbolSpreadsResponse : ResponseMessage
     {
         [JsonProperty("SYMBOL_SPREADS")]
-        public IList<넌.넌냕> Symbols { get; set; }
+        public IList<FutureSpreadSymbol> Symbols { get; set; }
     }
 
     internal class ParamUpdatesResponse : ResponseMessage

@@ -53,8 +53,8 @@ namespace 낭 {
       request.Account = 낺냋.UserName;
       request.Type = a.v.낒낥();
 
-      ResponseSet<넌.넌낣> result =
-        this.낿<넌.넌낣>(request, cancellationToken);
+      ResponseSet<AccountBalances> result =
+        this.낿<AccountBalances>(request, cancellationToken);
       error = result.FormattedError;
 
       return result.Messages.FirstOrDefault();
@@ -304,7 +304,7 @@ namespace 낭 {
     }
 
     private bool SubscribeAccountBalance(CancellationToken cancellationToken, out string error) {
-      낭나 request = new (true) {
+      AccountBalanceSubscription request = new (true) {
         Account = 낺냋.UserName
       };
 
@@ -322,7 +322,7 @@ namespace 낭 {
     private bool SubscribeFills(CancellationToken cancellationToken, out string error) {
       // SendPrior is false in every subscription, so the fills, positions and strategy
       // subscriptions do not ask for prior state.
-      낭넍 request = new (true) {
+      FillsSubscription request = new (true) {
         Account =
           new [] {
             낺냋.UserName
@@ -342,7 +342,7 @@ namespace 낭 {
     }
 
     private bool SubscribeStrategyEvents(CancellationToken cancellationToken, out string error) {
-      넌.넌낿 request = new (true) {
+      넌.StrategyEventsSubscription request = new (true) {
         Username = 낺냋.UserName,
         SendPrior = false,
         WantsStopped = false
@@ -360,7 +360,7 @@ namespace 낭 {
     }
 
     private bool SubscribePositions(CancellationToken cancellationToken, out string error) {
-      낭낮 request = new (true) {
+      PositionsSubscription request = new (true) {
         Account =
           new [] {
             낺냋.UserName

@@ -360,7 +360,7 @@ namespace BellaVio.Handlers {
 /// isSnapshot tells a full image apart from an incremental update for the same symbol.
 /// </summary>
 internal delegate void SymbolUpdateHandler(string symbol, Contracts.낭낫 update, bool isSnapshot);
-internal delegate void SymbolEventHandler(string symbol, Contracts.낭넊 item);
+internal delegate void SymbolEventHandler(string symbol, Data.TradeRecord item);
 #endregion
 }
 

@@ -1,5 +1,6 @@
 using Newtonsoft.Json;
 using 낭;
+using BellaVio.Data;
 
 namespace BellaVio.Internal {
     /// <summary>
@@ -8,7 +9,7 @@ namespace BellaVio.Internal {
     internal class MarketDataResponse : ResponseMessage {
 
         [JsonProperty("TRADES")]
-        public 낭넊[] Trades { get; set; }
+        public TradeRecord[] Trades { get; set; }
 
         [JsonProperty("QUOTES")]
         public 낭낫[] Quotes { get; set; }

@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using Newtonsoft.Json;
 using 넌;
+using BellaVio.API.Symbols;
 
 namespace BellaVio.Internal {
     /// <summary>
@@ -9,12 +10,12 @@ namespace BellaVio.Internal {
     internal class SearchResult {
 
         [JsonProperty("GROUPS")]
-        public IList<넌냶> Group { get; set; }
+        public IList<ExchangeSymbol> Group { get; set; }
 
         [JsonProperty("SYMBOL_INFOS")]
-        public IList<넌냶> SymbolInfos { get; set; }
+        public IList<ExchangeSymbol> SymbolInfos { get; set; }
 
         [JsonProperty("MOST_LIQUID_SYMBOLS")]
-        public IList<넌냶> LiquidSymbolInfos { get; set; }
+        public IList<ExchangeSymbol> LiquidSymbolInfos { get; set; }
     }
 }

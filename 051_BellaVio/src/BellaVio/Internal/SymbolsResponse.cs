@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using Newtonsoft.Json;
 using 낭;
+using BellaVio.API.Symbols;
 
 namespace BellaVio.Internal {
     /// <summary>
@@ -9,6 +10,6 @@ namespace BellaVio.Internal {
     internal class SymbolsResponse : ResponseMessage {
 
         [JsonProperty("SYMBOLS")]
-        public IList<넌.넌냤> Symbols { get; set; }
+        public IList<FuturesSymbol> Symbols { get; set; }
     }
 }

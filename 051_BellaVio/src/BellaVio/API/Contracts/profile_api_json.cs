@@ -169,12 +169,12 @@ namespace BellaVio.API.Symbols
         public override ValratecSymbolType SymbolType => ValratecSymbolType.Futures;
     }
 
-    internal class FutureSpreadSymbol : 넌.넌냤
+    internal class FutureSpreadSymbol : FuturesSymbol
     {
         public override ValratecSymbolType SymbolType => ValratecSymbolType.FutureSpread;
     }
 
-    internal class OptionSymbol : 넌.넌냤, Contracts.IOptionDefinition, Contracts.ISymbolDefinition, Contracts.IDerivativeDefinition
+    internal class OptionSymbol : FuturesSymbol, Contracts.IOptionDefinition, Contracts.ISymbolDefinition, Contracts.IDerivativeDefinition
     {
         [JsonProperty("STRIKE_PRICE")]
         public double? StrikePrice { get; set; }
