@@ -30,7 +30,7 @@ namespace WooXVendor
     }
 
     /// <summary>
-    /// The trading vendor's positions with their take-profit/stop-loss legs: the part's PositionCache (Core/_._.cs)
+    /// The trading vendor's positions with their take-profit/stop-loss legs: the part's PositionCache (Core/PositionCache.cs)
     /// under the names the vendor calls; a position's take-profit/stop-loss legs are its SlTpOrders.
     /// </summary>
     internal class WooXPositionsCache<T> : IEnumerable<T>, System.IDisposable where T : class, IIdentifiable
