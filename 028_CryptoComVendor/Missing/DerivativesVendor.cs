@@ -114,7 +114,7 @@ namespace CryptoComVendor.API
             return Call(() => rest.GetCandles(symbol.Id, period.GetEnumMember(), count, to, token).ToObject<CryptoComCandle[]>(), out error);
         }
 
-        private static T[] Call<T>(Func<T[]> call, out string error) => 냶.냶냭.Rest(call, out error);
+        private static T[] Call<T>(Func<T[]> call, out string error) => 냶.CryptoComSpotClient.Rest(call, out error);
 
         internal void SubscribeIndexPrice(CryptoComPricedSymbol symbol, bool incremental) => Subscribe(new ApiSymbol(symbol), ChannelType.Index, incremental);
         internal void SubscribeMarkPrice(CryptoComPricedSymbol symbol, bool incremental) => Subscribe(new ApiSymbol(symbol), ChannelType.Mark, incremental);

@@ -11,13 +11,13 @@ using 넌;
 namespace 냶
 {
     /// <summary>
-    /// The exchange client of the trading vendor 냶냖 (written from its calls): the account, orders, positions,
+    /// The exchange client of the trading vendor CryptoComTradingVendor (written from its calls): the account, orders, positions,
     /// trades and order history through the market's signed REST calls (PrivateApi), and the user stream: a
     /// CryptoComWebsocket on the settings' user address, authorised with a SignedRequest (HMAC of method + id + key +
     /// nonce, EncryptionUtils) and subscribed to the user.order, user.trade, user.balance and user.positions
     /// channels, whose pushes go to the handlers the vendor adds.
     /// </summary>
-    internal class 냶냴
+    internal class CryptoComExchangeClient
     {
         private static readonly JsonSerializer serializer = JsonSerializer.Create(new JsonSerializerSettings { NullValueHandling = NullValueHandling.Ignore });
         private readonly PrivateApi api;
@@ -28,7 +28,7 @@ namespace 냶
         private Action<냶냂> tradeReceived;
         private Action<넌냛> positionUpdated;
 
-        public 냶냴(PrivateApi api) => this.api = api;
+        public CryptoComExchangeClient(PrivateApi api) => this.api = api;
 
         internal PublicApi Api => api;
 

@@ -60,10 +60,10 @@ namespace CryptoComVendor.Protocol.V2
 
         /// <summary>The balance calculator's names (as 냶낰): a symbol's exchange symbol and the client keeping its balances.</summary>
         냶.냶넌 GetDerivativeBySymbolId(string symbolId) => GetExchangeSymbol(symbolId);
-        냶.냶낣 GetBalancesProviderByDerivative(냶.냶넌 symbol) => symbol is ExchangeSymbol s ? GetClient(s) as 냶.냶낣 : null;
+        냶.IBalancesProvider GetBalancesProviderByDerivative(냶.냶넌 symbol) => symbol is ExchangeSymbol s ? GetClient(s) as 냶.IBalancesProvider : null;
     }
 
-    /// <summary>The vendor the order types read (넌냹, as the spot vendor 냶너 names it).</summary>
+    /// <summary>The vendor the order types read (넌냹, as the spot vendor CryptoComSpotVendor names it).</summary>
     internal interface IMarginTradingVendor : 넌.넌냹 { }
 }
 

@@ -42,15 +42,15 @@ namespace CryptoComVendor.Entity
     }
 
     /// <summary>A vendor that tells the available balance of an asset and when the balances change (the balance
-    /// calculator's provider 냶낣, as the trading vendor is).</summary>
-    internal interface ICryptoAssetManagement : 냶.냶낣
+    /// calculator's provider IBalancesProvider, as the trading vendor is).</summary>
+    internal interface ICryptoAssetManagement : 냶.IBalancesProvider
     {
         event Action BalancesUpdated;
         bool TryGetCryptoBalance(string assetId, out double balance);
 
-        void 냶.냶낣.낿(Action handler) => BalancesUpdated += handler;
-        void 냶.냶낣.낒(Action handler) => BalancesUpdated -= handler;
-        bool 냶.냶낣.낿(string currency, out double available) => TryGetCryptoBalance(currency, out available);
+        void 냶.IBalancesProvider.낿(Action handler) => BalancesUpdated += handler;
+        void 냶.IBalancesProvider.낒(Action handler) => BalancesUpdated -= handler;
+        bool 냶.IBalancesProvider.낿(string currency, out double available) => TryGetCryptoBalance(currency, out available);
     }
 }
 
@@ -95,7 +95,7 @@ namespace CryptoComVendor.API
     /// The spot account's client of the multi-account connector: the exchange client's signed calls and user stream
     /// (user.order, user.trade, user.balance; with margin also user.margin.*), under the connector's names.
     /// </summary>
-    internal class CryptoComClient : 냶냴
+    internal class CryptoComClient : CryptoComExchangeClient
     {
         private readonly bool margin;
 
@@ -195,7 +195,7 @@ namespace CryptoComVendor.Integration.Connectors
     /// the trading vendor's base over the client (user stream connected after the symbols, open-order book, trade
     /// messages), under the connector's names.
     /// </summary>
-    internal abstract class CryptoComConnector : 냶난, IOrderUpdatesHandler
+    internal abstract class CryptoComConnector : CryptoComTradingVendorBase, IOrderUpdatesHandler
     {
         protected CryptoComConnector(CryptoComClient client, bool supportMarginTrading) : base(client, SymbolType.Crypto, s => new SpotApiClient(s)) =>
             SupportMarginTrading = supportMarginTrading;

@@ -7,14 +7,14 @@ using 넌;
 namespace 냶
 {
     /// <summary>
-    /// The client of the spot vendor 냶너 (written from its calls): the part's SpotApiClient (quotes, book and trades
+    /// The client of the spot vendor CryptoComSpotVendor (written from its calls): the part's SpotApiClient (quotes, book and trades
     /// by channel) under the vendor's call names, with the instruments and candles of the market's public REST.
     /// </summary>
-    internal class 냶냭 : SpotApiClient
+    internal class CryptoComSpotClient : SpotApiClient
     {
         internal readonly PublicApi Api;
 
-        public 냶냭(PublicApi api) : base(api.Settings) => Api = api;
+        public CryptoComSpotClient(PublicApi api) : base(api.Settings) => Api = api;
 
         internal bool 낿(CancellationToken token, out string error) => Connect(token, out error);
         internal void 낿() => Disconnect();
@@ -47,7 +47,7 @@ namespace 냶
         internal void 냶(냶넌 symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Trade, incremental);
     }
 
-    /// <summary>A spot pair as 냶너 keeps it: the part's Instrument.</summary>
+    /// <summary>A spot pair as CryptoComSpotVendor keeps it: the part's Instrument.</summary>
     internal class 냶넎 : Instrument { }
 }
 
@@ -59,7 +59,7 @@ namespace 넌
         protected string 낿(string currency) => FormatCurrencyName(currency);
     }
 
-    /// <summary>A candle of 냶너's history: the part's CryptoComResponseCandlestick.</summary>
+    /// <summary>A candle of CryptoComSpotVendor's history: the part's CryptoComResponseCandlestick.</summary>
     internal class 넌널 : CryptoComResponseCandlestick { }
 
     /// <summary>A vendor that says whether it trades on margin (the order types read it): the part's IMarginTradingSupport.</summary>
@@ -68,9 +68,9 @@ namespace 넌
 
 namespace CryptoComVendor.Protocol.V2
 {
-    /// <summary>The spot market's data client Connect builds: the part's spot vendor 냶너 (market data only, no margin).</summary>
-    internal class SpotMarketDataClient : 냶.냶너
+    /// <summary>The spot market's data client Connect builds: the part's spot vendor CryptoComSpotVendor (market data only, no margin).</summary>
+    internal class SpotMarketDataClient : 냶.CryptoComSpotVendor
     {
-        public SpotMarketDataClient(SpotPublicApi api, bool isLive) : base(new 냶.냶냭(api), false) { }
+        public SpotMarketDataClient(SpotPublicApi api, bool isLive) : base(new 냶.CryptoComSpotClient(api), false) { }
     }
 }

@@ -44,7 +44,7 @@ namespace 냶
     }
 
     /// <summary>What the trading vendor offers the balance calculator: a balance-changed handler and the available balances.</summary>
-    internal interface 냶낣
+    internal interface IBalancesProvider
     {
         void 낿(Action handler);
         void 낒(Action handler);
@@ -56,16 +56,16 @@ namespace 냶
     }
 
     /// <summary>
-    /// The trading vendor's base: the market's data client (symbols 냵냍, quotes) over the exchange client 냶냴, whose
+    /// The trading vendor's base: the market's data client (symbols 냵냍, quotes) over the exchange client CryptoComExchangeClient, whose
     /// user stream it connects after the symbols; it converts the exchange's trades and gives client order ids.
     /// </summary>
-    internal abstract class 냶난 : 넌냨
+    internal abstract class CryptoComTradingVendorBase : 넌냨
     {
-        private readonly 냶냴 client;
+        private readonly CryptoComExchangeClient client;
 
-        protected 냶난(냶냴 client) : this(client, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
+        protected CryptoComTradingVendorBase(CryptoComExchangeClient client) : this(client, SymbolType.Futures, s => new DerivativesApiClient(s)) { }
 
-        protected 냶난(냶냴 client, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(client.Api, symbolType, createStream) => this.client = client;
+        protected CryptoComTradingVendorBase(CryptoComExchangeClient client, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(client.Api, symbolType, createStream) => this.client = client;
 
         protected Dictionary<string, ExchangeSymbol> 냵냍 => symbols;
 
@@ -109,12 +109,12 @@ namespace 넌
     {
         protected readonly Dictionary<string, MessageOpenOrder> 낦낞 = new Dictionary<string, MessageOpenOrder>();
 
-        private readonly 냶.냶냭 connection;
+        private readonly 냶.CryptoComSpotClient connection;
 
         protected 넌냨(PublicApi api, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(api, symbolType, createStream) { }
 
-        /// <summary>A vendor over its own client (냶너): the client's pushes are this vendor's quotes, trades and book.</summary>
-        protected 넌냨(냶.냶냭 client) : base(client.Api, SymbolType.Crypto, null)
+        /// <summary>A vendor over its own client (CryptoComSpotVendor): the client's pushes are this vendor's quotes, trades and book.</summary>
+        protected 넌냨(냶.CryptoComSpotClient client) : base(client.Api, SymbolType.Crypto, null)
         {
             connection = client;
             Hook(client);
@@ -251,10 +251,10 @@ namespace 넌
 
 namespace CryptoComVendor.Protocol.V2
 {
-    /// <summary>The derivatives market's trading client Connect builds: the part's trading vendor 냶냖 over the exchange client.</summary>
-    internal class DerivativeTradingClient : 냶.냶냖
+    /// <summary>The derivatives market's trading client Connect builds: the part's trading vendor CryptoComTradingVendor over the exchange client.</summary>
+    internal class DerivativeTradingClient : 냶.CryptoComTradingVendor
     {
-        public DerivativeTradingClient(DerivativePrivateApi api) : base(new 냶.냶냴(api)) { }
+        public DerivativeTradingClient(DerivativePrivateApi api) : base(new 냶.CryptoComExchangeClient(api)) { }
     }
 }
 

@@ -24,7 +24,7 @@ namespace a
         internal static string 넆() => "{넆}";
         internal static string 냨() => "{냨}";
         internal static string 낳() => "{낳}";
-        // used by the spot vendor 냶너 (messages, separator, additional info)
+        // used by the spot vendor CryptoComSpotVendor (messages, separator, additional info)
         internal static string 낒냶() => "{낒냶}";
         internal static string 낒냎() => "{낒냎}";
         internal static string 낒낰() => "{낒낰}";
@@ -53,7 +53,7 @@ namespace a
         internal static string 넅() => "{넅}";
         internal static string 넍() => "{넍}";
         internal static string 널() => "{널}";
-        // used by the trading vendor (냶냖), its order requests, results and converters
+        // used by the trading vendor (CryptoComTradingVendor), its order requests, results and converters
         internal static string 넊() => "{넊}";
         internal static string 낽() => "{낽}";
         internal static string 냹() => "{냹}";

@@ -7,7 +7,7 @@ namespace CryptoComVendor.Tests;
 
 /// <summary>
 /// The simulated connection's trading and account jobs: TradingCompositeVendor over the part's trading vendor
-/// (DerivativeTradingClient, 냶냖) with the user stream on; two accounts of the replacement exchange trade with each other.
+/// (DerivativeTradingClient, CryptoComTradingVendor) with the user stream on; two accounts of the replacement exchange trade with each other.
 /// </summary>
 public class CryptoComTradingTests : IDisposable
 {

@@ -18,8 +18,8 @@ namespace 냶
     /// </summary>
     internal sealed class CryptoComBalanceCalculator : CryptoBalanceCalculator
     {
-        private readonly 냶낰 coinbasePro;
-        private 냶낣 balanceProvider;
+        private readonly 냶낰 exchangeVendor;
+        private IBalancesProvider balanceProvider;
         private SettingItemSelectorLocalized tradeMode;
         private 냶넌? derivative;
         private Symbol? symbol;
@@ -34,8 +34,8 @@ namespace 냶
                 {
                     // The derivative, balance provider and derivative flag must be refreshed
                     // together, because all later calculations read them.
-                    this.derivative = this.coinbasePro.GetDerivativeBySymbolId(value.Id);
-                    this.BalanceProvider = this.coinbasePro.GetBalancesProviderByDerivative(this.derivative);
+                    this.derivative = this.exchangeVendor.GetDerivativeBySymbolId(value.Id);
+                    this.BalanceProvider = this.exchangeVendor.GetBalancesProviderByDerivative(this.derivative);
                     this.IsDerivativeSymbol = this.derivative is 냶낗;
                 }
                 else
@@ -55,7 +55,7 @@ namespace 냶
         public Asset? TotalAsset { get; set; }
         public Asset? BalanceAsset { get; set; }
 
-        private 냶낣 BalanceProvider
+        private IBalancesProvider BalanceProvider
         {
             get => this.balanceProvider;
             // Moves the Changed subscription to the new provider so an old provider no longer
@@ -87,7 +87,7 @@ namespace 냶
             }
         }
         
-        public CryptoComBalanceCalculator(냶낰 coinbasePro) => this.coinbasePro = coinbasePro;
+        public CryptoComBalanceCalculator(냶낰 exchangeVendor) => this.exchangeVendor = exchangeVendor;
 
         protected override void PopulateAction(SettingItem[]? orderSettings, OrderRequestParameters requestParameters)
         {

@@ -12,18 +12,18 @@ namespace 냶
 {
     using Core = TradingPlatform.BusinessLayer.Core;
 
-    class 냶냖 : 냶난, 냶낣
+    class CryptoComTradingVendor : CryptoComTradingVendorBase, IBalancesProvider
     {
         private 냶납 account;
 
         private readonly IDictionary<string, double> lastAvailableBalances;
-        private readonly 냶냴 client;
+        private readonly CryptoComExchangeClient client;
         private readonly Timer refreshTimer;
         private readonly CrossRateCache crossRateCache;
         private readonly System.Collections.Generic.IDictionary<string, 넌.넌냛> openPositions;
         private Action balanceChanged;
 
-        public 냶냖(냶냴 client)
+        public CryptoComTradingVendor(CryptoComExchangeClient client)
             : base(client)
         {
             this.client = client;

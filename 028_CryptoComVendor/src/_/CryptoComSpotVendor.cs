@@ -7,9 +7,9 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace 냶;
 
-internal class 냶너(냶냭 client, bool supportMarginTrading) : 넌.넌냨(client), 넌.넌냹
+internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMarginTrading) : 넌.넌냨(client), 넌.넌냹
 {
-	private readonly 냶냭 connection = client;
+	private readonly CryptoComSpotClient connection = client;
 
 	private bool marginTradingSupported = supportMarginTrading;
 
