@@ -61,7 +61,7 @@ namespace DeribitVendor
             _ => throw new ArgumentException("Order type not served: " + orderType?.Id, nameof(orderType))
         };
 
-        /// <summary>The id of the part's order type of that kind (see 냎냦.GetAllowedOrderTypes).</summary>
+        /// <summary>The id of the part's order type of that kind (see DeribitInternalVendor.GetAllowedOrderTypes).</summary>
         public static string Convert(DeribitOrderType orderType) => orderType switch
         {
             DeribitOrderType.Market => OrderType.Market,

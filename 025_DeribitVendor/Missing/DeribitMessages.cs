@@ -1,4 +1,4 @@
-// The market-data models of the Deribit client, written from their callers (DeribitWebSocketApi, 냎냃,
+// The market-data models of the Deribit client, written from their callers (DeribitWebSocketApi, DeribitApiClient,
 // DeribitMarketDataVendor). Field names are those of the exchange's public API. The reply envelope is the part's
 // JsonRpcMessage/JsonRpcResult (aliases DeribitResponse, 냎냮, DeribitErrorResponse; 냎넇 in Obfuscated.cs), its error the
 // part's JsonRpcError (alias DeribitError); the envelope keys the part's reader finds through its hidden string table are

@@ -1,5 +1,5 @@
 // The private (account and trading) models of the Deribit JSON-RPC API, written from their reader DeribitTradingVendor
-// and the signed client 냎냃 (src/_/__.nst.cs), which parses the account summary, open orders and positions into them.
+// and the signed client DeribitApiClient (src/_/DeribitApiClient.cs), which parses the account summary, open orders and positions into them.
 // Field names are those the part's own models use for the same fields (Entities/Position, Common/JSONEndPoints,
 // API/UserInfo), else the exchange's public API names. The account summary, order and position are the part's API/UserInfo, Common/Order and
 // Entities/Position (aliases).

@@ -1,14 +1,14 @@
 // The part names one client and its messages under two sets of names: the obfuscated 냎 names of the signed client
-// (src/_/__.nst.cs) and the readable names its vendor uses. These aliases join each pair to the one class.
-global using DeribitApiClient = 냎.냎냃;
-global using DeribitClient = 냎.냎냃;
+// (src/_/DeribitApiClient.cs) and the readable names its vendor uses. These aliases join each pair to the one class.
+global using DeribitApiClient = 냎.DeribitApiClient;
+global using DeribitClient = 냎.DeribitApiClient;
 global using DeribitBaseVendor = 냎.DeribitVendorBase;
 global using 냎냼 = DeribitVendor.JsonRpcError;
 global using DeribitError = DeribitVendor.JsonRpcError;
 global using ApiError = DeribitVendor.JsonRpcError;
 global using 냎낚 = DeribitVendor.API.Deposit;
 global using 냎낾 = DeribitVendor.WithdrawInfoResponse;
-global using DeribitConnector = 냎.냎냃;
+global using DeribitConnector = 냎.DeribitApiClient;
 global using CurrencyType = TradingPlatform.VendorAPI.Deribit.DeribitCurrency;
 global using CurrencyKind = TradingPlatform.VendorAPI.Deribit.DeribitCurrency;
 global using Currency = TradingPlatform.VendorAPI.Deribit.DeribitCurrency;

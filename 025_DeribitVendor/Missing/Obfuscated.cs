@@ -1,4 +1,4 @@
-// The 냎 types the signed client 냎냃 (src/_/__.nst.cs) and the facade DeribitVendor name and the repository lacks,
+// The 냎 types the signed client DeribitApiClient (src/_/DeribitApiClient.cs) and the facade DeribitVendor name and the repository lacks,
 // written from those callers.
 using System.Runtime.Serialization;
 using DeribitVendor;
@@ -10,9 +10,9 @@ using TradingPlatform.VendorAPI.Deribit;
 namespace 냎
 {
     /// <summary>The inner vendor the facade builds over the signed client: the part's trading vendor (on its market-data vendor).</summary>
-    internal class 냎냦 : DeribitTradingVendor
+    internal class DeribitInternalVendor : DeribitTradingVendor
     {
-        public 냎냦(냎냃 client) : base(client)
+        public DeribitInternalVendor(DeribitApiClient client) : base(client)
         {
         }
 
@@ -59,7 +59,7 @@ namespace 냎
         internal static string 낿(string hexKey, string data) => SignatureHelper.Sign(hexKey, data);
     }
 
-    // The replies of the trading requests of 냎냃 (냎냔 account summary, 냎냚 open order, 넁 position) are the trading
+    // The replies of the trading requests of DeribitApiClient (냎냔 account summary, 냎냚 open order, 넁 position) are the trading
     // models of DeribitTradingModels.cs, joined by aliases in GlobalUsings.cs. Its three paged history requests are, in
     // the order the part lists them (constants.cs: deposits, transfers, withdrawals), 낿, 낒 and 낭: the deposit (냎낚) and
     // withdrawal (냎낾) records are the part's (aliases); the transfer record, which no report reads:

@@ -1,4 +1,4 @@
-// The constants class of the signed client 냎냃. Its values are not in the repository and are not guessed: each
+// The constants class of the signed client DeribitApiClient. Its values are not in the repository and are not guessed: each
 // constant is a marker made from its own name.
 namespace 냎
 {

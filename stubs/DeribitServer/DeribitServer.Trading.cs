@@ -1,5 +1,5 @@
 // Stands in for: the private (account and trading) JSON-RPC methods of the Deribit exchange, for 025's trading vendor
-// (DeribitTradingVendor over the signed client 냎냃). As in DeribitServer.cs, the method names and parameter keys the
+// (DeribitTradingVendor over the signed client DeribitApiClient). As in DeribitServer.cs, the method names and parameter keys the
 // client takes from its hidden table are the markers it sends ("{냎낣.냎냽}"...); the requests it names in plain text
 // (constants.cs) are served under those names. The server keeps an account per currency, orders, positions and user
 // trades: buy/sell (limit, market, stop-limit, stop-market; post-only and reduce-only), edit, cancel, cancel all by

@@ -1,5 +1,5 @@
 // Stands in for: the Deribit exchange's JSON-RPC API over WebSocket (ws://127.0.0.1:<port>/ws/api/v2), for 025's
-// client (냎냃 on DeribitWebSocketApi). Requests come as JSON-RPC ("id", "method", "params"). The client names its
+// client (DeribitApiClient on DeribitWebSocketApi). Requests come as JSON-RPC ("id", "method", "params"). The client names its
 // methods, parameter keys, reply keys and channel types through its hidden string tables, which are not in the
 // repository: here they are the markers those tables return ("{낸}", "{냎낣.냎낒냶}"...), taken as the client sends and
 // reads them. Served: the signed login (HMAC-SHA256 of "timestamp\nnonce\ndata" with the client secret), the currency

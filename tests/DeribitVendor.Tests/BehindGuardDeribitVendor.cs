@@ -8,7 +8,7 @@ namespace DeribitVendor.Tests;
 /// The part's DeribitVendor behind its integrity guard. DeribitVendor's static constructor checks the Authenticode
 /// signature of the core's and its own file and ends the process when they are not signed, as in this build, and its
 /// demo and live addresses are hidden strings. This vendor does what DeribitVendor.Connect does after the guard: reads
-/// the client id and secret, builds the part's inner vendor 냎냦 over its signed client 냎냃 (at the address of a
+/// the client id and secret, builds the part's inner vendor DeribitInternalVendor over its signed client DeribitApiClient (at the address of a
 /// setting) and forwards to it (market data and trading, as DeribitVendor does), its messages pushed to the core.
 /// </summary>
 public sealed class BehindGuardDeribitVendor : Vendor
@@ -43,7 +43,7 @@ public sealed class BehindGuardDeribitVendor : Vendor
     {
         var settings = parameters.ConnectionSettings;
         var secret = (settings.GetItemByPath(SECRET)?.Value as PasswordHolder)?.Password;
-        vendor = new 냎냦(new 냎냃(settings.GetValue<string>(new[] { URL }), settings.GetValue<string>(new[] { ID }), secret));
+        vendor = new DeribitInternalVendor(new DeribitApiClient(settings.GetValue<string>(new[] { URL }), settings.GetValue<string>(new[] { ID }), secret));
         vendor.MessageReceived += PushMessage;
         return vendor.Connect(parameters);
     }

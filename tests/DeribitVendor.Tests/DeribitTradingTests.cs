@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace DeribitVendor.Tests;
 
-/// <summary>The trading layer (DeribitTradingVendor, the inner vendor 냎냦) through the core against the replacement exchange.</summary>
+/// <summary>The trading layer (DeribitTradingVendor, the inner vendor DeribitInternalVendor) through the core against the replacement exchange.</summary>
 [Collection(DeribitCollection.Name)]
 public sealed class DeribitTradingTests
 {

@@ -145,7 +145,7 @@ public sealed class DeribitVendorTests
     [Fact]
     public void Client_TickerAddedWithTheFirstChannelIsReleasedWithTheLast()
     {
-        var client = new 냎.냎냃(fixture.Server.Url, DeribitFixture.ClientId, DeribitFixture.Secret);
+        var client = new 냎.DeribitApiClient(fixture.Server.Url, DeribitFixture.ClientId, DeribitFixture.Secret);
         Assert.True(client.Connect(CancellationToken.None, out var error), error?.Message);
         try
         {

@@ -166,7 +166,7 @@ namespace DeribitVendor
 
             // A new inner vendor and exchange client is built on every Connect, and it replaces
             // any earlier instance.
-            vendor = new 냎냦(new 냎냃(uri, clientId, clientKey));
+            vendor = new DeribitInternalVendor(new DeribitApiClient(uri, clientId, clientKey));
 
             // Subscribes before connecting, so messages raised during the connection itself
             // already reach the platform.

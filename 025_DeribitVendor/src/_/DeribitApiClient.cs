@@ -12,7 +12,7 @@ namespace 냎
     /// connect, typed parsing of the shown reply methods, and ping timing on top of the base socket
     /// client.
     /// </summary>
-    internal partial class 냎냃(string address, string key, string secret) : 냎냣(address)
+    internal partial class DeribitApiClient(string address, string key, string secret) : DeribitSocketClient(address)
     {
         private readonly string apiKey = key;
         /// <summary>

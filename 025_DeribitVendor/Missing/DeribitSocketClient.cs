@@ -1,4 +1,4 @@
-// The base socket client of the signed client 냎냃: the part's DeribitWebSocketApi under the names 냎냃 overrides and
+// The base socket client of the signed client DeribitApiClient: the part's DeribitWebSocketApi under the names DeribitApiClient overrides and
 // calls, plus the market-data members DeribitMarketDataVendor calls on it (handlers, order book, last, chart data) and
 // the private channels and replies of the trading vendor (DeribitTradingVendor).
 using DeribitVendor;
@@ -7,14 +7,14 @@ using TradingPlatform.VendorAPI.Deribit;
 
 namespace 냎
 {
-    internal class 냎냣 : DeribitWebSocketApi
+    internal class DeribitSocketClient : DeribitWebSocketApi
     {
         private Action<DeribitOrderBook> orderBook;
         private Action<DeribitErrorResponse> errors;
         private Action<DeribitUserChanges> userChanges;
         private Action<DeribitPortfolio> portfolio;
 
-        public 냎냣(string address) : base(address)
+        public DeribitSocketClient(string address) : base(address)
         {
             this.Heartbeat += response =>
             {
@@ -70,13 +70,13 @@ namespace 냎
                 return;
             }
 
-            // The replies of the requests the trading vendor makes beyond the signed client's own (냎냃.Trading.cs).
+            // The replies of the requests the trading vendor makes beyond the signed client's own (DeribitApiClient.Trading.cs).
             switch (message.Method)
             {
                 case JRpcMethods.api_private_user_trades_by_instrument_and_time:
                     message.Response = data.ToObject<JsonRpcResult<DeribitTradesResult>>();
                     return;
-                case 냎.냎냃.TransactionLogMethod:
+                case 냎.DeribitApiClient.TransactionLogMethod:
                     message.Response = data.ToObject<JsonRpcResult<DeribitTransactionLogPage>>();
                     return;
                 case PublicDataSubKeys.endpoint_get_book_summary_by_instrument:
@@ -173,7 +173,7 @@ namespace 냎
         internal void RemoveHandler(Action<DeribitErrorResponse> handler) => this.errors -= handler;
     }
 
-    internal partial class 냎냃
+    internal partial class DeribitApiClient
     {
         /// <summary>The vendor's name for the trades request of the signed client.</summary>
         internal DeribitTradesResult GetTradesHistory(string symbol, long start, long end, int count, bool includeOld, DeribitSorting sorting, CancellationToken token, out DeribitError error) =>

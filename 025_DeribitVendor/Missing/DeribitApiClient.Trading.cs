@@ -1,5 +1,5 @@
 // The trading vendor (DeribitTradingVendor) names the signed client DeribitClient and calls its requests by readable
-// names; these join each name to the client's own request (src/_/__.nst.cs), in the order the part lists them
+// names; these join each name to the client's own request (src/_/DeribitApiClient.cs), in the order the part lists them
 // (constants.cs JRpcMethods: account summary, open orders, positions; subscribe, unsubscribe). The requests the signed
 // client lacks (user trades, book summary, the funding report's transaction log) are sent under the method names of constants.cs, with
 // the client's own parameter keys.
@@ -8,7 +8,7 @@ using TradingPlatform.VendorAPI.Deribit;
 
 namespace 냎
 {
-    internal partial class 냎냃
+    internal partial class DeribitApiClient
     {
         internal 냎냔 GetAccountSummary(CancellationToken token, 냎냻 currency, bool extended, out 냎냼 error) =>
             this.낿(token, currency, extended, out error);
