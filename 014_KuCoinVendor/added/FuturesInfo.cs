@@ -13,7 +13,7 @@ global using AccountType = KuCoinVendor.Internal.AccountKind;
 global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
 global using KuCoinOrderSide = KuCoinVendor.Internal.SideCode;
 global using KuCoinOrderType = KuCoinVendor.Internal.OrderKind;
-// The base of the part's order replies 납.납냵 (src/_/__.9.cs) under its hidden names: the order message base, its type
+// The base of the part's order replies 납.OrderReplyBase (src/_/OrderReplyBase.cs) under its hidden names: the order message base, its type
 // and time in force.
 global using 냬낮 = KuCoinVendor.Api.OrderRequestBase;
 global using 냬냨 = KuCoinVendor.Internal.OrderKind;

@@ -54,7 +54,7 @@ namespace KuCoinVendor.Hub
             foreach (var p in (loaded ?? []).Where(p => p.IsOpen))
                 this.positions[p.PositionId] = p;
 
-            var page = this.futuresRest.Get<납.납냎<SpotOrder>>("/api/v1/orders?status=active", token, out error);
+            var page = this.futuresRest.Get<납.Page<SpotOrder>>("/api/v1/orders?status=active", token, out error);
             if (!string.IsNullOrEmpty(error))
                 return ConnectionResult.CreateFail(error);
             foreach (var order in page?.Items ?? [])
@@ -134,13 +134,13 @@ namespace KuCoinVendor.Hub
             if (!market)
                 body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
 
-            var placed = this.futuresRest.Post<납.납낸>("/api/v1/orders", body, parameters.CancellationToken, out var error);
+            var placed = this.futuresRest.Post<납.PlaceOrderResponse>("/api/v1/orders", body, parameters.CancellationToken, out var error);
             return this.Placed(parameters, placed, error, (string)body["side"], (string)body["type"], market, (long)body["size"]);
         }
 
         private TradingOperationResult CancelFuturesOrder(CancelOrderRequestParameters parameters)
         {
-            var cancelled = this.futuresRest.Delete<납.납낦>("/api/v1/orders/" + parameters.OrderId, parameters.CancellationToken, out var error);
+            var cancelled = this.futuresRest.Delete<납.CancelOrderResponse>("/api/v1/orders/" + parameters.OrderId, parameters.CancellationToken, out var error);
             if (!string.IsNullOrEmpty(error))
                 return TradingOperationResult.CreateError(parameters.RequestId, error);
 

@@ -58,7 +58,7 @@ namespace KuCoinVendor.Hub
             if (result.State != ConnectionState.Connected)
                 return result;
 
-            var page = this.privateRest.Get<납.납냎<SpotOrder>>("/api/v1/orders?status=active", token, out error);
+            var page = this.privateRest.Get<납.Page<SpotOrder>>("/api/v1/orders?status=active", token, out error);
             if (!string.IsNullOrEmpty(error))
                 return ConnectionResult.CreateFail(error);
             foreach (var order in page?.Items ?? [])
@@ -122,13 +122,13 @@ namespace KuCoinVendor.Hub
             if (!market)
                 body["price"] = parameters.Price.ToString(CultureInfo.InvariantCulture);
 
-            var placed = this.privateRest.Post<납.납낸>("/api/v1/orders", body, parameters.CancellationToken, out var error);
+            var placed = this.privateRest.Post<납.PlaceOrderResponse>("/api/v1/orders", body, parameters.CancellationToken, out var error);
             return this.Placed(parameters, placed, error, body["side"], body["type"], market, parameters.Quantity);
         }
 
         /// <summary>The exchange's answer to a placing: an error, or the order kept (and pushed) as working unless the
         /// feed has already finished it.</summary>
-        private TradingOperationResult Placed(PlaceOrderRequestParameters parameters, 납.납낸 placed, string error, string side, string type, bool market, double size)
+        private TradingOperationResult Placed(PlaceOrderRequestParameters parameters, 납.PlaceOrderResponse placed, string error, string side, string type, bool market, double size)
         {
             if (!string.IsNullOrEmpty(error))
                 return TradingOperationResult.CreateError(parameters.RequestId, error);
@@ -156,7 +156,7 @@ namespace KuCoinVendor.Hub
                 return this.CancelFuturesOrder(parameters);
             if (this.privateRest == null)
                 return TradingOperationResult.CreateError(parameters.RequestId, Strings.WrongTradingDataTypeCombination);
-            var cancelled = this.privateRest.Delete<납.납낦>("/api/v1/orders/" + parameters.OrderId, parameters.CancellationToken, out var error);
+            var cancelled = this.privateRest.Delete<납.CancelOrderResponse>("/api/v1/orders/" + parameters.OrderId, parameters.CancellationToken, out var error);
             if (!string.IsNullOrEmpty(error))
                 return TradingOperationResult.CreateError(parameters.RequestId, error);
 

@@ -8,7 +8,7 @@ namespace 납
     /// <summary>
     /// Futures order with fill, stop and status fields added to the base order.
     /// </summary>
-    internal class FuturesOrder : 납냵
+    internal class FuturesOrder : OrderReplyBase
     {
         private double? orderValue;
         private double? filledValue;

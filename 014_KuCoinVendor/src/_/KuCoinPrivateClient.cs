@@ -45,7 +45,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
                           a.ai.낭냤() + currentPage +
                           a.ai.낭냡() + pageSize;
 
-            var tuple = 낭<납냎<납넑>>(apiPath, cancellationToken);
+            var tuple = 낭<Page<납넑>>(apiPath, cancellationToken);
             lastMessage = tuple.FormattedMessage;
             return tuple.Data;
         }, pageSize, cancellationToken);
@@ -71,7 +71,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
                           a.ai.낭냤() + currentPage +
                           a.ai.낭냡() + pageSize;
 
-            var tuple = 낭<납냎<납넑>>(apiPath, cancellationToken);
+            var tuple = 낭<Page<납넑>>(apiPath, cancellationToken);
             lastMessage = tuple.FormattedMessage;
             return tuple.Data;
         }, pageSize, cancellationToken);
@@ -92,7 +92,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
                           a.ai.낭냮() + currentPage +
                           a.ai.낭냡() + pageSize;
 
-            var tuple = 낭<납냎<납넑>>(apiPath, cancellationToken);
+            var tuple = 낭<Page<납넑>>(apiPath, cancellationToken);
             lastMessage = tuple.FormattedMessage;
             return tuple.Data;
         }, pageSize, cancellationToken);
@@ -119,7 +119,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         return result.Data;
     }
 
-    internal 납넌[] GetFillsHistory(DateTime since,
+    internal Fill[] GetFillsHistory(DateTime since,
         DateTime until,
         CancellationToken cancellationToken,
         out string message)
@@ -127,7 +127,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         const int pageSize = 500;
         var lastMessage = string.Empty;
 
-        var fills = 낿<납넌>(currentPage =>
+        var fills = 낿<Fill>(currentPage =>
         {
             // Like the order history, this runs once per page before the request is built.
             냒냢.FillsHistory.낿(cancellationToken);
@@ -138,7 +138,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
                           a.ai.낭냤() + currentPage +
                           a.ai.낭냡() + pageSize;
 
-            var tuple = 낭<납냎<납넌>>(apiPath, cancellationToken);
+            var tuple = 낭<Page<Fill>>(apiPath, cancellationToken);
             lastMessage = tuple.FormattedMessage;
             return tuple.Data;
         }, pageSize, cancellationToken);
@@ -147,15 +147,15 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         return fills;
     }
 
-    internal 납낸 PlaceOrder(납냕 newLimitOrderRequest,
+    internal PlaceOrderResponse PlaceOrder(납냕 newLimitOrderRequest,
         CancellationToken cancellationToken)
     {
-        var tuple = 낿<납낸>(냒냏.RestAPI + a.ai.낒냓(), newLimitOrderRequest,
+        var tuple = 낿<PlaceOrderResponse>(냒냏.RestAPI + a.ai.낒냓(), newLimitOrderRequest,
             cancellationToken, 냒냏.BrokerInfo);
 
         // This always returns a new result and never throws on an API error. The error text and
         // code are copied into it, and OrderId stays null when no data came back.
-        return new 납낸
+        return new PlaceOrderResponse
         {
             ErrorMessage = tuple.FormattedMessage,
             ErrorCode =  tuple.Code,
@@ -224,7 +224,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         else if (topic == a.ai.낭냎()) 
         {
             // The position topic uses its own payload type, not the account type used above.
-            var accountInfo = json.SelectToken(a.ai.낞())?.ToObject<납낽>();
+            var accountInfo = json.SelectToken(a.ai.낞())?.ToObject<StopOrderInfo>();
             if (accountInfo != null)
             {
                 PositionUpdated?.Invoke(accountInfo);

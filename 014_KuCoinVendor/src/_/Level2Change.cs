@@ -11,7 +11,7 @@ namespace 냬
     internal class Level2Change
     {
         private long? sequence;
-        private 납.납냶 item;
+        private 납.OrderBookLevel item;
 
         /// <summary>
         /// Sequence of the change; null when the message has no sequence field.
@@ -22,7 +22,7 @@ namespace 냬
             set { sequence = value; }
         }
 
-        public 납.납냶 Item
+        public 납.OrderBookLevel Item
         {
             get { return item; }
             set { item = value; }

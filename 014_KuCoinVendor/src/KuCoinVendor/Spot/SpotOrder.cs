@@ -5,7 +5,7 @@ using Newtonsoft.Json;
 namespace KuCoinVendor.Spot;
 
 using global::KuCoinVendor.Internal;
-using OrderBase = 납.납냵;
+using OrderBase = 납.OrderReplyBase;
 
 internal class SpotOrder : OrderBase
 {

@@ -2,7 +2,7 @@ namespace KuCoinVendor.API.DerivativeExchange
 {
     using Newtonsoft.Json;
     using Newtonsoft.Json.Linq;
-    using 납 = 납.납냶;
+    using 납 = 납.OrderBookLevel;
     using 냬냳 = 냬.냬냳;
     using Level2Change = 냬.Level2Change;
 

@@ -6,17 +6,17 @@ namespace 납;
 /// Deserialization goes through the custom converter, so the JsonProperty names below do not
 /// control how a snapshot is read.
 /// </summary>
-[JsonConverter(typeof(납냬))]
-internal class 납냯
+[JsonConverter(typeof(OrderBookSnapshotConverter))]
+internal class OrderBookSnapshot
 {
     private long? sequence;
 
     /// <summary>
     /// Asks and bids stay null when the key is absent, which is different from an empty side.
     /// </summary>
-    private 납냶[] asks;
+    private OrderBookLevel[] asks;
 
-    private 납냶[] bids;
+    private OrderBookLevel[] bids;
 
     [JsonProperty("sequence")]
     public long? Sequence
@@ -32,7 +32,7 @@ internal class 납냯
     }
 
     [JsonProperty("asks")]
-    public 납냶[] Asks
+    public OrderBookLevel[] Asks
     {
         get
         {
@@ -45,7 +45,7 @@ internal class 납냯
     }
 
     [JsonProperty("bids")]
-    public 납냶[] Bids
+    public OrderBookLevel[] Bids
     {
         get
         {

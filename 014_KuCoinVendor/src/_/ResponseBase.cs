@@ -3,7 +3,7 @@ namespace 납;
 /// <summary>
 /// Common error fields for responses. Success depends only on the message, never on the code.
 /// </summary>
-internal abstract class 납낣
+internal abstract class ResponseBase
 {
     private int errorCode;
 

@@ -12,7 +12,7 @@ namespace 납 {
     /// account type, feeds prices into a shared cross-rate cache and pushes balance, asset and
     /// order messages to the platform.
     /// </summary>
-    internal class 납낡 : 납넁, 납넎, 냬.냬냪, 납냤, 냬.냬냟 {
+    internal class KuCoinSpotVendor : 납넁, 납넎, 냬.냬냪, 납냤, 냬.냬냟 {
 
         private readonly 납낭 account;
         private readonly 납났 apiClient;
@@ -35,7 +35,7 @@ namespace 납 {
             }
         }
 
-        public 납낡(납낭 계정정보, 납났 클라이언트, bool 증거금)
+        public KuCoinSpotVendor(납낭 계정정보, 납났 클라이언트, bool 증거금)
             : base(클라이언트)
         {
             this.account = 계정정보;
@@ -476,10 +476,10 @@ namespace 납 {
         /// off the stream thread.
         /// </summary>
         private void OnStreamUpdate(납냚 주문)
-          => this.actionProcessor.Push(() => ((납낙)this).낿(주문));
+          => this.actionProcessor.Push(() => ((KuCoinSpotVendorBase)this).낿(주문));
 
-        private void OnStreamUpdate(납낽 주문)
-            => this.actionProcessor.Push(() => ((납낙)this).낿(주문));
+        private void OnStreamUpdate(StopOrderInfo 주문)
+            => this.actionProcessor.Push(() => ((KuCoinSpotVendorBase)this).낿(주문));
 
         private void RefreshBalances(object state)
         {
@@ -567,7 +567,7 @@ namespace 납 {
                 TotalQuantity = 주문.Size ?? 주문.Funds ?? 0
             };
 
-            base.낿(결과, (납냵)주문);
+            base.낿(결과, (OrderReplyBase)주문);
 
             if (결과.AdditionalInfoItems == null)
                 결과.AdditionalInfoItems = new List<AdditionalInfoItem>();

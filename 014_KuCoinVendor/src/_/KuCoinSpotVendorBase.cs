@@ -8,11 +8,11 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace 납
 {
-    abstract class 납낙 : Vendor, 냬냪, 냬넏
+    abstract class KuCoinSpotVendorBase : Vendor, 냬냪, 냬넏
     {
         #region 필드
 
-        private readonly 납냡 _client;
+        private readonly KuCoinApiClient _client;
         protected readonly IDictionary<string, MessageOpenOrder> 넇냬;
         protected readonly IDictionary<string, MessageOpenOrder> 넇납;
         protected readonly IDictionary<string, string> 넇낷;
@@ -26,7 +26,7 @@ namespace 납
         {
             get { return _client.IsConnected; }
         }
-        public 납낙(납냡 client)
+        public KuCoinSpotVendorBase(KuCoinApiClient client)
         {
             _client = client;
 
@@ -192,7 +192,7 @@ namespace 납
         {
             var response = TradingOperationResult.CreateError(parameters.RequestId, "Unknown error");
 
-            납낦 response2 = null;
+            CancelOrderResponse response2 = null;
             // The cancel route depends on which map holds the id: regular open orders and stop
             // orders use different client calls. An id in neither map is reported as already
             // closed without contacting the exchange.
@@ -356,10 +356,10 @@ namespace 납
         private void OnError(String text)
             => PushMessage(MessageDealTicket.CreateRefuseDealTicket(text));
 
-        private void 낿(납낿 symbol, 납냶 level)
+        private void 낿(납낿 symbol, OrderBookLevel level)
             => PushMessage(CreateLevel2Quote(symbol, level, 냬냻.낿(level.Side)));
 
-        private void 낿(납낿 symbol, IEnumerable<납냶> asks, IEnumerable<납냶> bids)
+        private void 낿(납낿 symbol, IEnumerable<OrderBookLevel> asks, IEnumerable<OrderBookLevel> bids)
         {
             var quote = new DOMQuote(symbol.SymbolId, Core.Instance.TimeUtils.DateTimeUtcNow)
             {
@@ -469,7 +469,7 @@ namespace 납
                 PushMessage(history);
         }
 
-        protected void 낿(납낽 order)
+        protected void 낿(StopOrderInfo order)
         {
             MessageOpenOrder openOrder = null;
             MessageOrderHistory history = null;
@@ -571,7 +571,7 @@ namespace 납
             return result;
         }
 
-        protected virtual MessageTrade 낿(납넌 fill)
+        protected virtual MessageTrade 낿(Fill fill)
         {
             var result = new MessageTrade()
             {
@@ -592,7 +592,7 @@ namespace 납
             return result;
         }
 
-        protected virtual MessageOpenOrder 낒(납낽 order)
+        protected virtual MessageOpenOrder 낒(StopOrderInfo order)
         {
             return new MessageOpenOrder(order.Symbol)
             {
@@ -615,12 +615,12 @@ namespace 납
 
 		#region 공통
 
-		private Level2Quote CreateLevel2Quote(납낿 symbol, 납냶 level
+		private Level2Quote CreateLevel2Quote(납낿 symbol, OrderBookLevel level
 		, QuotePriceType priceType
 		)
             => new Level2Quote(priceType, symbol.SymbolId, $"{level.Price}{(priceType == QuotePriceType.Ask ? "5" : "3")}", level.Price.Value, level.Size.Value, Core.Instance.TimeUtils.DateTimeUtcNow) { Closed = level.Size == 0 };
 
-        protected void 낿(MessageOpenOrder message, 납냵 order)
+        protected void 낿(MessageOpenOrder message, OrderReplyBase order)
         {
             message.OrderId = order.OrderId;
             message.TimeInForce = order.TimeInForce.HasValue ? 냬냻.낿(order.TimeInForce.GetValueOrDefault()) : TimeInForce.GTC;

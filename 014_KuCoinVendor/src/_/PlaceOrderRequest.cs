@@ -9,7 +9,7 @@ namespace 납;
 /// overloads; fields left null are still written as JSON nulls unless the serializer settings
 /// ignore nulls.
 /// </summary>
-internal class 납낰
+internal class PlaceOrderRequest
 {
     private readonly 납낿 symbol;
 
@@ -225,7 +225,7 @@ internal class 납낰
         }
     }
 
-    protected 납낰(납낿 symbol)
+    protected PlaceOrderRequest(납낿 symbol)
     {
         this.symbol = symbol;
         // A random GUID string gives each request a client order id that is unique in practice.

@@ -6,7 +6,7 @@ namespace 납;
 /// One price level of an order book. It is a struct, so copies taken from the Asks or Bids arrays
 /// are independent and changes to them do not write back.
 /// </summary>
-internal struct 납냶
+internal struct OrderBookLevel
 {
     private double? price;
 

@@ -10,7 +10,7 @@ namespace 납;
 /// Reads order book snapshots whose levels arrive as arrays, with the price at index 0 and the size
 /// at index 1. Writing is not supported.
 /// </summary>
-internal class 납냬 : JsonConverter
+internal class OrderBookSnapshotConverter : JsonConverter
 {
     /// <summary>
     /// Applies to any type it is attached to; it is bound only through the attribute on the
@@ -24,7 +24,7 @@ internal class 납냬 : JsonConverter
     public override object ReadJson(JsonReader reader, Type objectType, object existingValue, JsonSerializer serializer)
     {
         JToken obj = serializer.Deserialize<JToken>(reader);
-        납냯 obj2 = new 납냯();
+        OrderBookSnapshot obj2 = new OrderBookSnapshot();
         try
         {
             // The sequence is read first, because every level built below copies it.
@@ -32,12 +32,12 @@ internal class 납냬 : JsonConverter
             JToken jToken = obj.SelectToken(a.ai.냩());
             if (jToken != null)
             {
-                List<납냶> list = new List<납냶>();
+                List<OrderBookLevel> list = new List<OrderBookLevel>();
                 foreach (JToken item in jToken)
                 {
                     // Any extra elements after the size are ignored. A level with fewer than two
                     // elements throws, and the catch turns the whole snapshot into null.
-                    list.Add(new 납냶
+                    list.Add(new OrderBookLevel
                     {
                         Price = item[0].Value<double>(),
                         Size = item[1].Value<double>(),
@@ -53,10 +53,10 @@ internal class 납냬 : JsonConverter
             JToken jToken2 = obj.SelectToken(a.ai.냗());
             if (jToken2 != null)
             {
-                List<납냶> list2 = new List<납냶>();
+                List<OrderBookLevel> list2 = new List<OrderBookLevel>();
                 foreach (JToken item2 in jToken2)
                 {
-                    list2.Add(new 납냶
+                    list2.Add(new OrderBookLevel
                     {
                         Price = item2[0].Value<double>(),
                         Size = item2[1].Value<double>(),

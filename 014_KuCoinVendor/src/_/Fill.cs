@@ -7,7 +7,7 @@ namespace 납;
 /// A single trade fill as returned by the exchange; every field is nullable so absent JSON keys
 /// stay null rather than becoming zero.
 /// </summary>
-internal class 납넌
+internal class Fill
 {
     private string symbol;
 

@@ -5,7 +5,7 @@ namespace 납;
 /// <summary>
 /// Response to a cancel request, listing the ids the server reports as cancelled.
 /// </summary>
-internal class 납낦 : 납낣
+internal class CancelOrderResponse : ResponseBase
 {
     private string[] orderIds;
 

@@ -7,7 +7,7 @@ namespace 납;
 /// <summary>
 /// A stop order read from the stop-order endpoint; it always reports itself as a stop order.
 /// </summary>
-internal class 납낽 : 냬낮
+internal class StopOrderInfo : 냬낮
 {
     [JsonProperty("orderId")]
     internal string 냾낽;

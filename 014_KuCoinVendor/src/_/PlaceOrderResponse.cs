@@ -5,7 +5,7 @@ namespace 납;
 /// <summary>
 /// Response to placing an order; OrderId is only meaningful when IsSuccess is true.
 /// </summary>
-internal class 납낸 : 납낣
+internal class PlaceOrderResponse : ResponseBase
 {
     private string orderId;
 

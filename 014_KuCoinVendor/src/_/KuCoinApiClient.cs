@@ -12,7 +12,7 @@ using TradingPlatform.BusinessLayer;
 
 namespace 납;
 
-internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
+internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 {
     private const int RateLimitStatusCode = 429;
 
@@ -229,7 +229,7 @@ internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
     #region Constructors
 
     /// <param name="environment">Environment.</param>
-    public 납냡(냬.냬낓 environment)
+    public KuCoinApiClient(냬.냬낓 environment)
     {
         냒냏 = environment;
         냒냢 = new();
@@ -248,7 +248,7 @@ internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
     /// <param name="secret">Secret.</param>
     /// <param name="passphrase">Passphrase.</param>
     /// <param name="environment">Environment.</param>
-    public 납냡(string key, string secret, string passphrase, 냬.냬낓 environment) : this(environment)
+    public KuCoinApiClient(string key, string secret, string passphrase, 냬.냬낓 environment) : this(environment)
     {
         apiKey = key;
         apiSecret = secret;
@@ -467,9 +467,9 @@ internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
     }
 
     /// <param name="token">Token to cancel operation</param>
-    internal virtual 납낦 낒(string orderId, CancellationToken token)
+    internal virtual CancelOrderResponse 낒(string orderId, CancellationToken token)
     {
-        var before = this.넌<납낦>(냒냏.RestAPI + a.ai.넅() + orderId, token);
+        var before = this.넌<CancelOrderResponse>(냒냏.RestAPI + a.ai.넅() + orderId, token);
         return new()
         {
             ErrorMessage = before.FormattedMessage,
@@ -482,12 +482,12 @@ internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
     /// By default this delegates to the method above, which sends a signed DELETE to the order
     /// path.
     /// </summary>
-    internal virtual 납낦 낿(string orderId, CancellationToken token)
+    internal virtual CancelOrderResponse 낿(string orderId, CancellationToken token)
     {
         return 낒(orderId, token);
     }
 
-    public virtual 납냯 낿(납낿 symbol, CancellationToken token, out string error)
+    public virtual OrderBookSnapshot 낿(납낿 symbol, CancellationToken token, out string error)
     {
         error = a.ai.냙();
         return null;
@@ -674,13 +674,13 @@ internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
     {
     }
 
-    private void OnLevel2Item(납낿 symbol, 납냶 item)
+    private void OnLevel2Item(납낿 symbol, OrderBookLevel item)
     {
         level2ItemHandler?.Invoke(symbol, item);
     }
 
     private void OnLevel2Update(납낿 symbol,
-        IEnumerable<납냶> bids, IEnumerable<납냶> asks)
+        IEnumerable<OrderBookLevel> bids, IEnumerable<OrderBookLevel> asks)
     {
         level2UpdateHandler?.Invoke(symbol, bids, asks);
     }
@@ -863,7 +863,7 @@ internal abstract class 납냡 : 냬.냬냧, 냬.냬넑
         return before.Values;
     }
 
-    protected T[] 낿<T>(Func<int, 납냎<T>> loader,
+    protected T[] 낿<T>(Func<int, Page<T>> loader,
         int pageSize, CancellationToken token)
     {
         var before = new List<T>();

@@ -6,7 +6,7 @@ namespace 납;
 /// A page of results. CurrentPage and TotalPage come from the server and are not checked against
 /// each other or against the length of Items.
 /// </summary>
-internal class 납냎<T>
+internal class Page<T>
 {
     private int currentPage;
 
