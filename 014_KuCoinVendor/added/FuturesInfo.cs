@@ -9,7 +9,7 @@ global using SymbolInfoBase = KuCoinVendor.Futures.KuCoinSymbol;
 global using SymbolKind = KuCoinVendor.Api.KuCoinSymbolType;
 // An account row's type (main, trade, margin) is the part's AccountKind.
 global using AccountType = KuCoinVendor.Internal.AccountKind;
-// The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of Internal/CJ.cs.
+// The order message base FilledOrder names is the part's OrderRequestBase, over the side and type enums of Internal/Declarations.cs.
 global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
 global using KuCoinOrderSide = KuCoinVendor.Internal.SideCode;
 global using KuCoinOrderType = KuCoinVendor.Internal.OrderKind;
@@ -35,7 +35,7 @@ namespace KuCoinVendor.Api
 namespace KuCoinVendor
 {
     /// <summary>
-    /// What the part's IAccountSnapshotLoader (Internal/CJ.2.cs) loads: nothing in the build loads one, so it holds no
+    /// What the part's IAccountSnapshotLoader (Internal/FuturesInterfaces.cs) loads: nothing in the build loads one, so it holds no
     /// members.
     /// </summary>
     internal class AccountSnapshot
