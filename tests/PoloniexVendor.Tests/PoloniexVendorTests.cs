@@ -162,7 +162,7 @@ public sealed class PoloniexVendorTests
     [Fact]
     public void ExchangeBalances_ShowOnTheCryptoAccount_AndFollowAFill()
     {
-        // Job (issue 36, 1): the fed balances are on the crypto account (EXCHANGE) from the connect on, and an exchange
+        // Job: the fed balances are on the crypto account (EXCHANGE) from the connect on, and an exchange
         // order's fill moves them without a reconnect (the account channel's balance message "b").
         var exchange = Assert.IsType<CryptoAccount>(fixture.Connection.BusinessObjects.GetAccount("EXCHANGE"));
         bool Holds(string asset, double available) => exchange.TryGetAssetBalances(asset, out var b) && Math.Abs(b.AvailableBalance - available) < 1e-9;
@@ -221,7 +221,7 @@ public sealed class PoloniexVendorTests
     [Fact]
     public void MarketBuy_FillsAtOnceAgainstTheHeldBook()
     {
-        // Job (issue, A): the platform's market order goes as an aggressive limit; the stand-in fills it against its book
+        // Job: the platform's market order goes as an aggressive limit; the stand-in fills it against its book
         // at once, from the best ask (1 at 165.3, then 1 of the 5 at 165.35), not at the order's rate.
         var sol = fixture.Connection.BusinessObjects.GetSymbol("301");
         Quote quote = null;
@@ -258,7 +258,7 @@ public sealed class PoloniexVendorTests
     [Fact]
     public void BuyFill_BalancesAgreeWithTheTradesFee_BtcValueKeepsItsFedRate()
     {
-        // Job (issue, B): 2 SOL bought at 165.275 with 10000 USDT and 4 SOL: the trade's fee is 0.0025 SOL, so USDT
+        // Job: 2 SOL bought at 165.275 with 10000 USDT and 4 SOL: the trade's fee is 0.0025 SOL, so USDT
         // 9669.45 and SOL 5.9975; SOL has no BTC_ pair and keeps its fed rate (0.002 BTC), USDT is 1/40000 BTC.
         var exchange = Assert.IsType<CryptoAccount>(fixture.Connection.BusinessObjects.GetAccount("EXCHANGE"));
         bool Holds(string asset, double available, double inBtc) => exchange.TryGetAssetBalances(asset, out var b)
