@@ -2,11 +2,11 @@
 // the last-trade records point at the named classes of src/_/BinanceVendor.cs.
 global using 낙냳 = 낙.BinanceVendorSettings;
 // The sub-vendors' base, which BinanceVendor names BinanceVendorBase, is the part's StreamVendor: the connection's context
-// and message factory (VendorContext and VendorFactory, their hidden names 낙낱 and 낙널), the shared repeater, the
+// and message factory (VendorContext and VendorFactory), the shared repeater, the
 // disconnected flag its stream errors set, and the listener that joins the stream manager at Connect.
 global using BinanceVendorBase = BinanceVendor.StreamVendor;
-global using VendorContext = 낙.낙낱;
-global using VendorFactory = 낙.낙널;
+global using VendorContext = 낙.VendorContext;
+global using VendorFactory = 낙.VendorFactory;
 global using 낙냉 = 낙.BinanceVendorServices;
 global using 낙냰 = 낙.BinanceLastTradeInfo;
 global using 낙넆 = 낙.BinanceLastTradeInfoCollection;
@@ -15,11 +15,11 @@ global using 낙냑 = 낙.SymbolPriorityComparer;
 global using 낗냡 = BinanceVendor.StreamProviders.UserDataStreams.UserDataStreamBase;
 // 022 futures: the close-order worker under its hidden name.
 global using 낙냢 = BinanceVendor.Business.Factories.Workers.BinanceCloseOrderWorker;
-// 022 USDT-M futures: the futures trading vendor (BinanceOrderVendor, on the trading base 낗낭) under its hidden name, and
+// 022 USDT-M futures: the futures trading vendor (BinanceOrderVendor, on the trading base BinanceTradingVendorBase) under its hidden name, and
 // the names it gives the message factory.
 global using 낗냼 = BinanceVendor.BinanceOrderVendor;
-global using BinanceFactory = 낙.낙널;
-global using BinanceOrderFactory = 낗.낗낤;
+global using BinanceFactory = 낙.VendorFactory;
+global using BinanceOrderFactory = 낗.BinanceOrderFactory;
 global using BinanceAccountWorker = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
 global using PnlCalculationFormula = 낙.낙넃;
 global using PnlCalculationPrice = 낙.낙냔;
@@ -29,9 +29,9 @@ global using 낗낟 = BinanceVendor.StreamProviders.UserDataStreams.MarginUserDa
 global using 낗날 = BinanceVendor.Vendors.BinanceMarginVendor;
 global using 낗난 = BinanceVendor.Margin.MarginAccountMessageFactory;
 global using 낗너 = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
-global using BinanceTradingVendorBase = 낗.낗낭;
+global using BinanceTradingVendorBase = 낗.BinanceTradingVendorBase;
 global using AccountMessageFactory = 낙.AccountFactoryWorker;
-global using AccountMessageContext = 낙.낙낱;
+global using AccountMessageContext = 낙.VendorContext;
 // 022 balance calculators: the COIN-M builder's futures balance calculator (the base asset's balance, the contract's
 // notional value over the price: the margin in coin).
 global using BalanceCalculatorFactory = 낙.BalanceCalculatorFactory;

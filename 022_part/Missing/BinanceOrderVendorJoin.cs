@@ -52,7 +52,7 @@ internal static class FuturesTradingJoin
     public static void PushMessage(this ISymbolVendor vendor, Message message) => (vendor as 낗.낗낒)?.Push(message);
 
     /// <summary>The key the position cache holds a position under (symbol and position side).</summary>
-    public static string GetKey(this BinancePosition position) => 낗.낗낤.낿(position.Symbol, position.PositionSide);
+    public static string GetKey(this BinancePosition position) => 낗.BinanceOrderFactory.낿(position.Symbol, position.PositionSide);
 
     /// <summary>A position is open while it has an amount.</summary>
     public static bool IsOpened(this BinancePosition position) => 낙.낙넉.낒(position);

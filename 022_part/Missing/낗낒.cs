@@ -94,7 +94,7 @@ internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor,
         => this.Context.Cache.Assets.Values.Select(this.Factory.낿).ToList();
 
     public override IList<MessageExchange> GetExchanges(CancellationToken token)
-        => new List<MessageExchange> { new(낙.낙널.ExchangeId) { ExchangeName = 낙.낙널.ExchangeId } };
+        => new List<MessageExchange> { new(낙.VendorFactory.ExchangeId) { ExchangeName = 낙.VendorFactory.ExchangeId } };
 
     public override MessageSymbolTypes GetSymbolTypes(CancellationToken token) => new()
     {

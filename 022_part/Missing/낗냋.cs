@@ -12,10 +12,10 @@ using StreamConnectionManager.Models;
 internal class 낗냋 : ListenKeyUserDataStream
 {
     private readonly IBinanceTradingClient client;
-    private readonly 낙.낙낱 context;
+    private readonly 낙.VendorContext context;
     private readonly StreamConnectionManagerConfig config;
 
-    public 낗냋(IBinanceTradingClient client, 낙.낙낱 context, StreamConnectionManagerConfig config)
+    public 낗냋(IBinanceTradingClient client, 낙.VendorContext context, StreamConnectionManagerConfig config)
         : base(client, context, config)
     {
         this.client = client;

@@ -11,7 +11,7 @@ using TradingPlatform.BusinessLayer.Integration;
 /// <summary>
 /// Connection builder for USDT-margined futures (the base of the COIN-M builder 낗남, src/_/__.6.cs, which overrides
 /// each step with the coin-margined clients, rules and endpoints): written from what 낗남 and the base steps call.
-/// The USDT-M endpoints, limits and limiter, the USDT-M clients, the futures message factory 낗낤, the futures market
+/// The USDT-M endpoints, limits and limiter, the USDT-M clients, the futures message factory BinanceOrderFactory, the futures market
 /// data vendor 낗냞 (contract symbols), and with keys the futures trading vendor on the account's listen-key stream.
 /// </summary>
 internal class 낗냖 : 낗납
@@ -114,7 +114,7 @@ internal class 낗냖 : 낗납
     /// <summary>The futures message factory, with the futures account worker and the close-order worker.</summary>
     public override 낙.낙냛 납()
     {
-        this.낒냺냁 = new 낗낤(this.낒냺냻)
+        this.낒냺냁 = new BinanceOrderFactory(this.낒냺냻)
         {
             AccountWorker = new global::BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker(),
             CloseOrderWorker = new 낙냢(this.낒냺냻),

@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer;
 /// <summary>
 /// Connection builder for spot (the base of the minimal spot builder 낗낚 and of margin 낗낺): the spot or testnet
 /// endpoints, spot limits and limiters, the spot clients, the spot message factory and the spot market data vendor.
-/// The trading sub-vendor is SpotTradingVendor (on 낗낭), with the account's user-data stream.
+/// The trading sub-vendor is SpotTradingVendor (on BinanceTradingVendorBase), with the account's user-data stream.
 /// </summary>
 internal class 낗냴 : 낗납
 {

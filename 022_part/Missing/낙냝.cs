@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
-/// Base of the trading sub-vendors (낗낭 and its spot form SpotTradingVendor): it holds the connection's context and
+/// Base of the trading sub-vendors (BinanceTradingVendorBase and its spot form SpotTradingVendor): it holds the connection's context and
 /// message factory, offers the order types, and joins the account's stream manager, whose config the subclass takes
 /// from its account stream processor (낒냰냬) before it connects. The subclass subscribes and unsubscribes the account's
 /// streams through 낿/낒 and gets their messages in OnMessage.

@@ -6,7 +6,7 @@ using BinanceAPI.Models.Trading;
 internal static class 낙넍
 {
     /// <summary>The sum of a value over the account's assets, or over the named assets only; 0 before the account is loaded.</summary>
-    public static double 낿(낙낱 context, Func<BinanceAccountBalance, double> value, params string[] assets)
+    public static double 낿(VendorContext context, Func<BinanceAccountBalance, double> value, params string[] assets)
         => context.Cache.AccountInfo?.Balances?
             .Where(b => assets.Length == 0 || assets.Contains(b.Asset))
             .Sum(value) ?? 0d;

@@ -22,7 +22,7 @@ using static BinanceVendor.Common.ResponseHelper;
 
 namespace BinanceVendor
 {
-    internal class BinanceOrderVendor : 낗.낗낭
+    internal class BinanceOrderVendor : 낗.BinanceTradingVendorBase
     {
         private readonly HashSet<string> cancelledOrders;
         private readonly object positionLocker;

@@ -822,7 +822,7 @@ public class BinanceVendor : MultiVendor
 	private BinanceApiLimiter tradingApiLimiter;
 	private IBinanceTestConnectivityClient? testConnectivityClient;
 
-	private 낙.낙낱 context;
+	private 낙.VendorContext context;
 	private BinanceVendorBase[] vendors;
 	private CancellationTokenSource? connectionCancellationSource;
 

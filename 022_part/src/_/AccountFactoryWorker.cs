@@ -6,9 +6,9 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace 낙;
 
-internal class AccountFactoryWorker : IBinanceFactoryWorker<낙낱, MessageAccount>
+internal class AccountFactoryWorker : IBinanceFactoryWorker<VendorContext, MessageAccount>
 {
-	public virtual MessageAccount Create(낙낱 context)
+	public virtual MessageAccount Create(VendorContext context)
 	{
 		var result = new MessageCryptoAccount
 		{

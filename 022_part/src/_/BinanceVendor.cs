@@ -129,7 +129,7 @@ namespace 낙
         private readonly BinanceApiLimiter tradingApiLimiter;
         private readonly BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient marketDataApiClient;
         private readonly BinanceAPI.Clients.Abstractions.IBinanceTradingClient tradingApiClient;
-        private readonly 낙낱 context;
+        private readonly VendorContext context;
         private readonly ISymbolVendor symbolVendor;
         private readonly IQuoteVendor quoteVendor;
         private readonly IHistoryVendor historyVendor;
@@ -143,7 +143,7 @@ namespace 낙
         public BinanceApiLimiter TradingApiLimiter { get => tradingApiLimiter; init => tradingApiLimiter = value; }
         public BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient MarketDataApiClient { get => marketDataApiClient; init => marketDataApiClient = value; }
         public BinanceAPI.Clients.Abstractions.IBinanceTradingClient TradingApiClient { get => tradingApiClient; init => tradingApiClient = value; }
-        public 낙낱 Context { get => context; init => context = value; }
+        public VendorContext Context { get => context; init => context = value; }
         public ISymbolVendor SymbolVendor { get => symbolVendor; init => symbolVendor = value; }
         public IQuoteVendor QuoteVendor { get => quoteVendor; init => quoteVendor = value; }
         public IHistoryVendor HistoryVendor { get => historyVendor; init => historyVendor = value; }

@@ -9,10 +9,10 @@ namespace 낙;
 /// </summary>
 internal class CoinMarginedMarginCalculator : 낙낞
 {
-	private readonly 낙낱 _context;
+	private readonly VendorContext _context;
 
 	/// <inheritdoc />
-	public CoinMarginedMarginCalculator(낙낱 context) =>
+	public CoinMarginedMarginCalculator(VendorContext context) =>
 		this._context = context;
 
 	/// <summary>

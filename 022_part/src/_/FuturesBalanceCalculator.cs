@@ -9,7 +9,7 @@ namespace 낙;
 /// </summary>
 internal class FuturesBalanceCalculator : MarginBasedBalanceCalculator
 {
-	private protected readonly 낙낱 _context;
+	private protected readonly VendorContext _context;
 
 	private string _marginMode;
 
@@ -30,7 +30,7 @@ internal class FuturesBalanceCalculator : MarginBasedBalanceCalculator
 	/// Отвечает за рассчет доступного и необходимого баланса записанного в Total.Available и Total.Required для order ticket'а с
 	/// фьючерсами (для FuturesUsdtMargin, FuturesCoinMargin, delivery modes).
 	/// </summary>
-	public FuturesBalanceCalculator(낙낱 context)
+	public FuturesBalanceCalculator(VendorContext context)
 	{
 		_context = context;
 		_marginMode = context.Cache.MarginMode;
@@ -75,7 +75,7 @@ internal class FuturesBalanceCalculator : MarginBasedBalanceCalculator
 
 	#region CW internals
 
-	internal static double SumByAssetIndex(낙낱 context, Func<BinanceAccountBalance, double> selector, params string[] assets)
+	internal static double SumByAssetIndex(VendorContext context, Func<BinanceAccountBalance, double> selector, params string[] assets)
 	{
 		var result = 0M;
 

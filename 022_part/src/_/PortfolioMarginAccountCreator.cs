@@ -22,7 +22,7 @@ namespace 낗
         /// reads state and does not change it. Fixed items come first, then eleven items for each
         /// entry in AccountInfo.Balances. An empty Balances list gives only the fixed items.
         /// </summary>
-        public override TradingPlatform.BusinessLayer.Integration.MessageAccount Create(낙.낙낱 context)
+        public override TradingPlatform.BusinessLayer.Integration.MessageAccount Create(낙.VendorContext context)
         {
             var messageAccount = new TradingPlatform.BusinessLayer.Integration.MessageAccount
             {

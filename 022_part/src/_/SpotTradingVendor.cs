@@ -16,7 +16,7 @@ namespace 낗;
 /// Spot trading vendor that tracks balances, pushes only changed balances on a timer and feeds
 /// symbol ranking from balances and recent trades.
 /// </summary>
-internal class SpotTradingVendor(StreamConnectionManagerConfig config) : 낗낭(config)
+internal class SpotTradingVendor(StreamConnectionManagerConfig config) : BinanceTradingVendorBase(config)
 {
     /// <summary>
     /// Quote assets combined with held assets to form ranking symbol names.

@@ -18,12 +18,12 @@ namespace 낙
     internal class 낙낧<T0> : 낙냏<T0>
         where T0 : IBinanceUniqueObject
     {
-        private readonly 낙낱 context;
+        private readonly VendorContext context;
         private readonly 낙냲<T0> itemsLoader;
         private readonly int requestLimit;
 
         public 낙낧(
-            낙낱 context,
+            VendorContext context,
             낙냲<T0> itemsLoader,
             int requestLimit)
         {

@@ -7,8 +7,8 @@ namespace 낗
 {
     internal class 낗냬(
         IBinanceMarketDataClient binanceClient,
-        낙.낙낱 vendorContext,
-        낙.낙널 binanceSpotMarketDataClient) : 낙냷(binanceClient, vendorContext, binanceSpotMarketDataClient)
+        낙.VendorContext vendorContext,
+        낙.VendorFactory binanceSpotMarketDataClient) : 낙냷(binanceClient, vendorContext, binanceSpotMarketDataClient)
     {
 
         /// <summary>

@@ -28,7 +28,7 @@ namespace 낙
 
 			private readonly UpdatableDataSource<BinanceAccountInformation> _accountInformation;
 
-			protected BalanceSource(낙낱 vendor)
+			protected BalanceSource(VendorContext vendor)
 			{
 				_client = new Lazy<IBinanceTradingClient>(() => CreateClient(vendor));
 				// Account information is cached and refreshed at most every 5 seconds, so repeated
@@ -36,7 +36,7 @@ namespace 낙
 				_accountInformation = new UpdatableDataSource<BinanceAccountInformation>((CancellationToken token) => 낙내.낿(_client.Value.GetAccountInformationAsync(BinanceRequestPriority.High, token), out var _), TimeSpan.FromSeconds(5));
 			}
 
-			private protected abstract IBinanceTradingClient CreateClient(낙낱 vendor);
+			private protected abstract IBinanceTradingClient CreateClient(VendorContext vendor);
 
 			public bool TryGetAssets(out string[] assets, CancellationToken token)
 			{
@@ -62,7 +62,7 @@ namespace 낙
 				return true;
 			}
 
-			private protected BinanceClientConfig CreateConfig(낙낱 vendor)
+			private protected BinanceClientConfig CreateConfig(VendorContext vendor)
 			{
 				return new BinanceClientConfig
 				{
@@ -76,7 +76,7 @@ namespace 낙
 
 		private class SpotBalanceSource : 낙냌.BalanceSource
 		{
-			public SpotBalanceSource(낙낱 vendor)
+			public SpotBalanceSource(VendorContext vendor)
 				: base(vendor)
 			{
 			}
@@ -86,7 +86,7 @@ namespace 낙
 				return this._client;
 			}
 
-			private protected override IBinanceTradingClient CreateClient(낙낱 vendor)
+			private protected override IBinanceTradingClient CreateClient(VendorContext vendor)
 			{
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
 				// Each wallet kind has its own endpoint and limiter rules, but all share the
@@ -103,12 +103,12 @@ namespace 낙
 
 		private class UsdtFuturesBalanceSource : 낙냌.BalanceSource
 		{
-			public UsdtFuturesBalanceSource(낙낱 vendor)
+			public UsdtFuturesBalanceSource(VendorContext vendor)
 				: base(vendor)
 			{
 			}
 
-			private protected override IBinanceTradingClient CreateClient(낙낱 vendor)
+			private protected override IBinanceTradingClient CreateClient(VendorContext vendor)
 			{
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
 				binanceClientConfig.BaseRestEndpoint = 낙냌.UsdtFuturesRestEndpoint;
@@ -123,12 +123,12 @@ namespace 낙
 
 		private class CoinFuturesBalanceSource : 낙냌.BalanceSource
 		{
-			public CoinFuturesBalanceSource(낙낱 vendor)
+			public CoinFuturesBalanceSource(VendorContext vendor)
 				: base(vendor)
 			{
 			}
 
-			private protected override IBinanceTradingClient CreateClient(낙낱 vendor)
+			private protected override IBinanceTradingClient CreateClient(VendorContext vendor)
 			{
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
 				binanceClientConfig.BaseRestEndpoint = 낙냌.CoinFuturesRestEndpoint;
@@ -150,7 +150,7 @@ namespace 낙
 
 		internal static string CoinFuturesRestEndpoint { get; set; } = a.co.냎냘();
 
-		private readonly 낙낱 _vendor;
+		private readonly VendorContext _vendor;
 
 		private readonly Action<Message> _messageHandler;
 
@@ -168,7 +168,7 @@ namespace 낙
 
 		private readonly Lazy<IBinanceTradingClient> _spotClient;
 
-		public 낙냌(낙낱 vendor, Action<Message> messageHandler)
+		public 낙냌(VendorContext vendor, Action<Message> messageHandler)
 		{
 			_vendor = vendor;
 			_messageHandler = messageHandler;

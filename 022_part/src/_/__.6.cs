@@ -171,7 +171,7 @@ namespace 낗
             this.낒냺냁 = new 낗냄(this.낒냺냻)
             {
                 AccountWorker = this.낒냺낵.IsPortfolioMargin ?
-                    (IBinanceFactoryWorker<낙.낙낱, MessageAccount>)new 낗냣() :
+                    (IBinanceFactoryWorker<낙.VendorContext, MessageAccount>)new 낗냣() :
                     new 낗너(),
                 CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new 낗냭(this.낒냺냻) : new 낙냢(this.낒냺냻),
             };

@@ -22,8 +22,8 @@ namespace 낗
         private protected BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient 낒냺냐;
         private protected BinanceAPI.Clients.Abstractions.IBinanceTradingClient 낒냺냝;
         private protected 낙냳 낒냺냜;
-        private protected 낙낱 낒냺냻;
-        private protected 낙널 낒냺냁;
+        private protected VendorContext 낒냺냻;
+        private protected VendorFactory 낒냺냁;
         private protected 낙냅 낒냺냱;
         private protected TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor 낒냺냠;
         private protected TradingPlatform.BusinessLayer.Integration.ISymbolVendor 낒냺낔;
@@ -227,7 +227,7 @@ namespace 낗
         {
             // The context gets delegates rather than data, so tickers are fetched on demand with
             // whatever token the caller supplies.
-            낒냺냻 = new 낙낱(GetTickers, GetPriceTickers)
+            낒냺냻 = new VendorContext(GetTickers, GetPriceTickers)
             {
                 ConnectionSettings = 낒냺낵,
                 Settings = 낒냺냜,

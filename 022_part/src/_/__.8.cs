@@ -9,7 +9,7 @@ using 낗;
 /// results after each symbol.
 /// </summary>
 internal class 낙넂<T>(
-    낙낱 context,
+    VendorContext context,
     낙냫<T> loader,
     int limit) : 낙냏<T>
     where T : IBinanceUniqueObject

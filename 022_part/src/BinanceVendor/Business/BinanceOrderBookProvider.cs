@@ -23,8 +23,8 @@ namespace BinanceVendor.Business
     {
         private readonly IBinanceMarketDataClient marketDataClient;
 
-        private readonly 낙낱 context;
-        private readonly 낙널 converter;
+        private readonly VendorContext context;
+        private readonly VendorFactory converter;
 
         private readonly BinanceTopOfBookTracker topOfBookTracker;
 
@@ -58,7 +58,7 @@ namespace BinanceVendor.Business
 
         public BinanceOrderBookProvider(
             IBinanceMarketDataClient marketDataClient,
-            낙낱 context, 낙널 converter)
+            VendorContext context, VendorFactory converter)
         {
             this.marketDataClient = marketDataClient;
 

@@ -7,7 +7,7 @@ internal class CmCurrentBalanceCalculator : FuturesBalanceCalculator
 	private readonly string _symbolName;
 
 	/// <inheritdoc />
-	public CmCurrentBalanceCalculator(낙낱 context, string symbolName) : base(context) =>
+	public CmCurrentBalanceCalculator(VendorContext context, string symbolName) : base(context) =>
 		this._symbolName = symbolName;
 
 	/// <inheritdoc />

@@ -16,7 +16,7 @@ internal class UmCurrentBalanceCalculator : FuturesBalanceCalculator
 		_context.Cache.AccountInfo.Balances?.FirstOrDefault(IsBalanceCurrency);
 
 	/// <inheritdoc />
-	public UmCurrentBalanceCalculator(낙낱 context) : base(context)
+	public UmCurrentBalanceCalculator(VendorContext context) : base(context)
 	{
 	}
 

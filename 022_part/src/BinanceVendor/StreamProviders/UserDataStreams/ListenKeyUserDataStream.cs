@@ -12,10 +12,10 @@ namespace BinanceVendor.StreamProviders.UserDataStreams;
 internal abstract class ListenKeyUserDataStream : UserDataStreamBase
 {
 	private readonly IBinanceTradingClient _tradingClient;
-	private readonly 낙낱 _context;
+	private readonly VendorContext _context;
 	private readonly StreamConnectionManagerConfig _connectionManagerConfig;
 
-	public ListenKeyUserDataStream(IBinanceTradingClient tradingClient, 낙낱 context, StreamConnectionManagerConfig connectionManagerConfig)
+	public ListenKeyUserDataStream(IBinanceTradingClient tradingClient, VendorContext context, StreamConnectionManagerConfig connectionManagerConfig)
 	{
 		this._tradingClient = tradingClient;
 		this._context = context;

@@ -11,11 +11,11 @@ namespace BinanceVendor.StreamProviders.UserDataStreams;
 /// </summary>
 internal class SpotUserDataStream : UserDataStreamBase
 {
-	private readonly 낙낱 _context;
+	private readonly VendorContext _context;
 	private readonly StreamConnectionManagerConfig _connectionManagerConfig;
 
 	/// <inheritdoc />
-	public SpotUserDataStream(낙낱 context, StreamConnectionManagerConfig connectionManagerConfig)
+	public SpotUserDataStream(VendorContext context, StreamConnectionManagerConfig connectionManagerConfig)
 	{
 		this._context = context;
 		this._connectionManagerConfig = connectionManagerConfig;

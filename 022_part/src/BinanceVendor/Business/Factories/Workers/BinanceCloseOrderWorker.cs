@@ -14,9 +14,9 @@ namespace BinanceVendor.Business.Factories.Workers
     /// </summary>
     internal class BinanceCloseOrderWorker : IBinanceFactoryWorker<BinanceCloseOrderParameters, BinanceNewOrderQueryParams>
     {
-        private protected readonly 낙낱 vendor;
+        private protected readonly VendorContext vendor;
 
-        public BinanceCloseOrderWorker(낙낱 vendor) => this.vendor = vendor;
+        public BinanceCloseOrderWorker(VendorContext vendor) => this.vendor = vendor;
 
         /// <summary>
         /// Side and position side both follow parameters.Side; when NettingType is 3 a single fixed

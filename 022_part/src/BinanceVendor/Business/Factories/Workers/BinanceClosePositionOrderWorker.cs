@@ -9,7 +9,7 @@ namespace BinanceVendor.Business.Factories.Workers
 {
     internal class BinanceClosePositionOrderWorker : BinanceCloseOrderWorker
     {
-        public BinanceClosePositionOrderWorker(낙낱 vendor) : base(vendor)
+        public BinanceClosePositionOrderWorker(VendorContext vendor) : base(vendor)
         {
         }
 

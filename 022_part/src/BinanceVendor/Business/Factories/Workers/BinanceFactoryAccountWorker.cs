@@ -16,7 +16,7 @@ namespace BinanceVendor.Business.Factories.Workers;
 #nullable enable
 
 
-internal class BinanceFactoryAccountWorker : IBinanceFactoryWorker<낙낱, MessageAccount>
+internal class BinanceFactoryAccountWorker : IBinanceFactoryWorker<VendorContext, MessageAccount>
 {
     private Action<SettingItem>? onHedgeModeChangedCallback;
 
@@ -39,7 +39,7 @@ internal class BinanceFactoryAccountWorker : IBinanceFactoryWorker<낙낱, Messa
     /// </summary>
     private protected virtual string DefaultAccountName => Resources.BalanceAccount;
 
-    public virtual MessageAccount Create(낙낱 context)
+    public virtual MessageAccount Create(VendorContext context)
     {
         // ReSharper disable once ReplaceWithSingleAssignment.False
         double balance = 0d;
@@ -260,7 +260,7 @@ internal class BinanceFactoryAccountWorker : IBinanceFactoryWorker<낙낱, Messa
     /// Adds account-wide futures totals. Protected virtual so derived workers can replace or extend
     /// them.
     /// </summary>
-    private protected virtual void AddAvailibilityFuturesInfo(MessageAccount target, 낙낱 source)
+    private protected virtual void AddAvailibilityFuturesInfo(MessageAccount target, VendorContext source)
     {
         target.AccountAdditionalInfo.Add(new AdditionalInfoItem
         {

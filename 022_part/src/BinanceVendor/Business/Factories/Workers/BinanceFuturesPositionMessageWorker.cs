@@ -17,7 +17,7 @@ namespace BinanceVendor.Business.Factories.Workers
     {
         private protected override string DefaultAccountName => a.co.냶넏();
 
-        private protected override void AddAvailibilityFuturesInfo(MessageAccount account, 낙낱 vendor)
+        private protected override void AddAvailibilityFuturesInfo(MessageAccount account, VendorContext vendor)
         {
             // Both items are hidden, so they carry data without being displayed.
             account.AccountAdditionalInfo.Add(new AdditionalInfoItem { Id = a.co.낭냱(), Hidden = true });

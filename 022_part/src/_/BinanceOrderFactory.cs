@@ -14,13 +14,13 @@ using Strings = a.co;
 
 namespace 낗
 {
-    internal class 낗낤 : 낙.낙널
+    internal class BinanceOrderFactory : 낙.VendorFactory
     {
         public Action<SettingItem> OnLeverageChangedCallback { get => leverageChangedCallback; set => leverageChangedCallback = value; }
         private Action<SettingItem> leverageChangedCallback;
         public Action<SettingItem> OnMarginTypeChangedCallback { get => marginTypeChangedCallback; set => marginTypeChangedCallback = value; }
         private Action<SettingItem> marginTypeChangedCallback;
-        public 낗낤(낙.낙낱 settings) : base(settings) { }
+        public BinanceOrderFactory(낙.VendorContext settings) : base(settings) { }
 
         public override SymbolType 낿(BinanceSymbol symbol)
         {

@@ -8,7 +8,7 @@ using TradingPlatform.BusinessLayer.Integration;
 /// 022 margin: the messages the margin trading vendor (BinanceMarginVendor) asks the factory for under one name, Build:
 /// an open order, the account, a symbol's info.
 /// </summary>
-internal partial class 낙널
+internal partial class VendorFactory
 {
     public Message Build(BinanceOrder order) => this.낒(order);
 

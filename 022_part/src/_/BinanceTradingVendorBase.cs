@@ -21,7 +21,7 @@ using 낙;
 
 namespace 낗
 {
-	internal class 낗낭 : 낙.낙냝
+	internal class BinanceTradingVendorBase : 낙.낙냝
 	{
 		public IBinanceTradingClient ApiClient { get; init; }
 
@@ -37,7 +37,7 @@ namespace 낗
 
 		public 낙.낙냅 AccountStreamProcessor { get; init; }
 
-		protected 낗낭(StreamConnectionManagerConfig config) : base(config)
+		protected BinanceTradingVendorBase(StreamConnectionManagerConfig config) : base(config)
 		{
 			this.recentOrderEvents = new HashSet<OrderEvent>();
 			this.orderEventsLock = new object();
@@ -152,7 +152,7 @@ namespace 낗
 			foreach (BinanceRateLimits binanceRateLimits in array)
 			{
 				BasePeriod basePeriod;
-				if (낗낭.TryGetBasePeriod(binanceRateLimits.Interval, out basePeriod))
+				if (BinanceTradingVendorBase.TryGetBasePeriod(binanceRateLimits.Interval, out basePeriod))
 				{
 					list.Add(new Limit(new Period(basePeriod, binanceRateLimits.IntervalNum), binanceRateLimits.Limit, default(LimitInterval), new RequestType[]
 					{
@@ -316,7 +316,7 @@ namespace 낗
 								}
 							}, this.accountOperationHandler.낿)
 						},
-						new SettingItemDoubleWithLink(a.co.낒낾(), 0.0, new Action<object>(낗낭.낒), 0)
+						new SettingItemDoubleWithLink(a.co.낒낾(), 0.0, new Action<object>(BinanceTradingVendorBase.낒), 0)
 						{
 							Minimum = 0.0,
 							Maximum = 1.0,
@@ -827,7 +827,7 @@ namespace 낗
 				row.AddCell(binanceDeposit.Coin, null);
 				row.AddCell(binanceDeposit.Address, null);
 				row.AddCell(binanceDeposit.TxId, null);
-				row.AddCell(낗낭.GetDepositStatusName(binanceDeposit.Status), null);
+				row.AddCell(BinanceTradingVendorBase.GetDepositStatusName(binanceDeposit.Status), null);
 				report.Rows.Add(row);
 			}
 			return report;
@@ -887,7 +887,7 @@ namespace 낗
 				row.AddCell(binanceWithdraw.Coin, null);
 				row.AddCell(binanceWithdraw.TxId, null);
 				row.AddCell(binanceWithdraw.ApplyTime, new DateTimeFormattingDescription(binanceWithdraw.ApplyTime));
-				row.AddCell(낗낭.GetWithdrawStatusName(binanceWithdraw.Status), null);
+				row.AddCell(BinanceTradingVendorBase.GetWithdrawStatusName(binanceWithdraw.Status), null);
 				row.AddCell(binanceWithdraw.Network, null);
 				row.AddCell((double)binanceWithdraw.TransactionFee, null);
 				row.AddCell(binanceWithdraw.Info, null);

@@ -12,7 +12,7 @@ using TradingPlatform.BusinessLayer.Integration;
 /// messages, and the platform's order requests as the exchange's queries. The exchange's names (order types, statuses,
 /// sides, times in force) are 077's constants.
 /// </summary>
-internal partial class 낙널
+internal partial class VendorFactory
 {
     /// <summary>The one account of the connection; its id is the connection's vendor name.</summary>
     private protected string AccountId => this.낒넆냗.VendorName;

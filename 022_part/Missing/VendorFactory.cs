@@ -9,14 +9,14 @@ using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
 /// Turns the exchange's models into the platform's messages and the platform's order requests into the exchange's
-/// order queries. This is the spot form; the per-market factories (낗냂 spot, 낗낤 futures, 낗낷 margin) override what
+/// order queries. This is the spot form; the per-market factories (낗냂 spot, BinanceOrderFactory futures, 낗낷 margin) override what
 /// differs.
 /// </summary>
-internal partial class 낙널
+internal partial class VendorFactory
 {
-    private protected readonly 낙낱 낒넆냗;
+    private protected readonly VendorContext 낒넆냗;
 
-    public 낙널(낙낱 context)
+    public VendorFactory(VendorContext context)
     {
         this.낒넆냗 = context;
     }
@@ -44,7 +44,7 @@ internal partial class 낙널
             ProductAssetId = symbol.BaseAsset,
             QuotingCurrencyAssetID = symbol.QuoteAsset,
             LotSize = 1,
-            // The futures factory (낗낤) adds the contract's items to the base's list.
+            // The futures factory (BinanceOrderFactory) adds the contract's items to the base's list.
             SymbolAdditionalInfo = new List<AdditionalInfoItem>(),
         };
 

@@ -7,7 +7,7 @@ namespace 낙
     /// <summary>
     /// Per-connection context that owns the shared cache, settings, logger and cancellation token.
     /// </summary>
-    internal class 낙낱 : IDisposable
+    internal class VendorContext : IDisposable
     {
         private string vendorName;
         public string VendorName
@@ -64,7 +64,7 @@ namespace 낙
             }
         }
 
-        public 낙낱(
+        public VendorContext(
             Func<CancellationToken, BinanceAPI.Models.MarketData.BinanceTicker[]> tickerLoader,
             Func<CancellationToken, BinanceAPI.Models.MarketData.BinanceSymbolPriceTicker[]> symbolPriceLoader)
         {

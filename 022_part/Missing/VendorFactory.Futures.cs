@@ -9,14 +9,14 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
-/// 022 futures: what the futures message factory 낗낤 (and the builders that set its workers) call of the base: the
+/// 022 futures: what the futures message factory BinanceOrderFactory (and the builders that set its workers) call of the base: the
 /// account and close-order workers, close orders, the futures part of an open order, and the mark price and funding
 /// of a premium index. Written from those callers.
 /// </summary>
-internal partial class 낙널
+internal partial class VendorFactory
 {
     /// <summary>Builds the account message where a market's account differs (futures, portfolio margin): the factory's account (낿).</summary>
-    public IBinanceFactoryWorker<낙낱, MessageAccount> AccountWorker { get; init; }
+    public IBinanceFactoryWorker<VendorContext, MessageAccount> AccountWorker { get; init; }
 
     /// <summary>Turns a close order into the exchange's order.</summary>
     public IBinanceFactoryWorker<BinanceCloseOrderParameters, BinanceNewOrderQueryParams> CloseOrderWorker { get; init; }
@@ -90,7 +90,7 @@ internal partial class 낙널
     /// <summary>An open position: its side from the amount's sign, keyed by symbol and position side.</summary>
     public MessageOpenPosition CreateOpenPositionMessage(BinancePosition position) => new(position.Symbol)
     {
-        PositionId = 낗.낗낤.낿(position.Symbol, position.PositionSide),
+        PositionId = 낗.BinanceOrderFactory.낿(position.Symbol, position.PositionSide),
         AccountId = this.AccountId,
         Side = position.Amount < 0 ? Side.Sell : Side.Buy,
         Quantity = Math.Abs(position.Amount ?? 0),
@@ -102,6 +102,6 @@ internal partial class 낙널
     /// <summary>A position that closed (its amount went to zero).</summary>
     public MessageClosePosition CreateClosedPositionMessage(BinancePosition position) => new()
     {
-        PositionId = 낗.낗낤.낿(position.Symbol, position.PositionSide),
+        PositionId = 낗.BinanceOrderFactory.낿(position.Symbol, position.PositionSide),
     };
 }
