@@ -23,7 +23,7 @@ global using BinanceOrderFactory = 낗.BinanceOrderFactory;
 global using BinanceAccountWorker = BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker;
 global using PnlCalculationFormula = 낙.낙넃;
 global using PnlCalculationPrice = 낙.낙냔;
-// 022 COIN-M and margin: the sub-vendors, stream processor and workers the builders 낗남 and 낗낺 name, under their hidden names.
+// 022 COIN-M and margin: the sub-vendors, stream processor and workers the builders CoinFuturesVendorBuilder and MarginVendorBuilder name, under their hidden names.
 global using 낗냘 = 낗.MarginMarketDataVendor;
 global using 낗낟 = BinanceVendor.StreamProviders.UserDataStreams.MarginUserDataStream;
 global using 낗날 = BinanceVendor.Vendors.BinanceMarginVendor;
@@ -43,7 +43,7 @@ global using BinanceAccountCalculator = 낙.IBinanceCalculationService;
 global using 낙낮 = BinanceVendor.Trading.OrderMarginRequest;
 global using BinanceOrderPreview = BinanceVendor.Trading.OrderMarginRequest;
 global using 낗낙 = 낙.CoinMarginedMarginCalculator;
-// 022 order books: the part's order book keeper under the name the builders and the futures keeper 낗냬 give it.
+// 022 order books: the part's order book keeper under the name the builders and the futures keeper FuturesOrderBookProvider give it.
 global using 낙냷 = BinanceVendor.Business.BinanceOrderBookProvider;
 // 022 portfolio margin: the COIN-M builder's account worker (on the futures account worker 낙냙), close-order worker and
 // balance calculator (the part's CmCurrentBalanceCalculator: available is the portfolio account's total available balance).

@@ -49,7 +49,7 @@ internal static class FuturesTradingJoin
         => client.NewOrderAsync(queryParams, priority, token);
 
     /// <summary>A symbol message pushed through the connection's symbol vendor (the futures market data vendor).</summary>
-    public static void PushMessage(this ISymbolVendor vendor, Message message) => (vendor as 낗.낗낒)?.Push(message);
+    public static void PushMessage(this ISymbolVendor vendor, Message message) => (vendor as 낗.MarketDataVendorBase)?.Push(message);
 
     /// <summary>The key the position cache holds a position under (symbol and position side).</summary>
     public static string GetKey(this BinancePosition position) => 낗.BinanceOrderFactory.낿(position.Symbol, position.PositionSide);

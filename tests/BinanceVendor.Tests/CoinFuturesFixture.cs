@@ -21,10 +21,10 @@ public sealed class CoinFuturesFixture : IDisposable
     {
         Server = BinanceTestServer.StartAsync().GetAwaiter().GetResult();
         Server.CoinContractStatus = "{넌넍}";
-        낗.낗남.RestEndpoint = Server.BaseAddress;
-        낗.낗남.WssEndpoint = Server.StreamAddress + "?path=";
-        낗.낗남.PortfolioMarginRestEndpoint = Server.BaseAddress;
-        낗.낗남.PortfolioMarginWssEndpoint = Server.StreamAddress + "?path=";
+        낗.CoinFuturesVendorBuilder.RestEndpoint = Server.BaseAddress;
+        낗.CoinFuturesVendorBuilder.WssEndpoint = Server.StreamAddress + "?path=";
+        낗.CoinFuturesVendorBuilder.PortfolioMarginRestEndpoint = Server.BaseAddress;
+        낗.CoinFuturesVendorBuilder.PortfolioMarginWssEndpoint = Server.StreamAddress + "?path=";
         BinanceAPI.Clients.BinanceCoinMFuturesTradingClient.RebatesEndpoint = Server.BaseAddress;
 
         Core.Instance.Initialize();

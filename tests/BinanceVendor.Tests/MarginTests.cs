@@ -46,7 +46,7 @@ public sealed class MarginTests
     private Connection Connect(string apiKey, string secretKey)
     {
         fixture.Server.Trading.AddAccount(apiKey, secretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
-        낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress;
+        낗.SpotVendorBuilder.UserDataWssEndpoint = fixture.Server.WsApiAddress;
         var tradingItem = new SelectItem("{냡}", "{냡}");
         return Connect(new List<SettingItem>
         {

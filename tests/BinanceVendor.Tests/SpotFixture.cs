@@ -17,8 +17,8 @@ public sealed class SpotFixture : IDisposable
     public SpotFixture()
     {
         Server = BinanceTestServer.StartAsync().GetAwaiter().GetResult();
-        낗.낗냴.RestEndpoint = Server.BaseAddress;
-        낗.낗냴.WssEndpoint = Server.StreamAddress + "?path=";
+        낗.SpotVendorBuilder.RestEndpoint = Server.BaseAddress;
+        낗.SpotVendorBuilder.WssEndpoint = Server.StreamAddress + "?path=";
 
         Core.Instance.Initialize();
         var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == "{넁}");

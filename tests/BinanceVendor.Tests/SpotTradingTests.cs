@@ -31,7 +31,7 @@ public sealed class SpotTradingTests
     {
         {
             fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["USDT"] = 10000m, ["BTC"] = 1m });
-            낗.낗냴.UserDataWssEndpoint = fixture.Server.WsApiAddress;
+            낗.SpotVendorBuilder.UserDataWssEndpoint = fixture.Server.WsApiAddress;
             var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == "{넁}");
             var keys = new List<SettingItem>
             {

@@ -18,8 +18,8 @@ public sealed class UsdtFuturesFixture : IDisposable
     public UsdtFuturesFixture()
     {
         Server = BinanceTestServer.StartAsync().GetAwaiter().GetResult();
-        낗.낗냖.RestEndpoint = Server.BaseAddress;
-        낗.낗냖.WssEndpoint = Server.StreamAddress + "?path=";
+        낗.UsdtFuturesVendorBuilder.RestEndpoint = Server.BaseAddress;
+        낗.UsdtFuturesVendorBuilder.WssEndpoint = Server.StreamAddress + "?path=";
 
         Core.Instance.Initialize();
         Connection = Connect(new List<SettingItem>());

@@ -2,7 +2,7 @@ namespace 낙;
 
 internal static class OrderTypeBuilderExtensions
 {
-	public static 낙냉 BuildAll(this 낙냛 builder)
+	public static 낙냉 BuildAll(this VendorBuilder builder)
 	{
 		// The order of these calls is the order in which the builder registers its parts.
 		return builder.낿().낒().낭().넌()

@@ -9,7 +9,7 @@ namespace 낗;
 /// Spot market data vendor that maps quote subscriptions to exchange stream names and shares one
 /// ticker stream per symbol across all subscription types.
 /// </summary>
-internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnectionManagerConfig config) : 낗낒(config)
+internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnectionManagerConfig config) : MarketDataVendorBase(config)
 {
     public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
     {

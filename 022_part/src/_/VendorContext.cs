@@ -39,8 +39,8 @@ namespace 낙
         }
 
 
-        private 낙냊 userActivityObserver;
-        public 낙냊 UserActivityObserver
+        private UserActivityObserver userActivityObserver;
+        public UserActivityObserver UserActivityObserver
         {
             get => userActivityObserver;
             set => userActivityObserver = value;

@@ -25,13 +25,13 @@ namespace 낗
     /// Connection builder for margin. Endpoints, stream adapters and limiters come from the base
     /// class, and only the portfolio-margin differences are overridden here.
     /// </summary>
-    class 낗낺 : 낗냴
+    class MarginVendorBuilder : SpotVendorBuilder
     {
-        public 낗낺(IList<SettingItem> settings) : base(settings)
+        public MarginVendorBuilder(IList<SettingItem> settings) : base(settings)
         {
         }
 
-        public override 낙.낙냛 낿()
+        public override 낙.VendorBuilder 낿()
         {
             base.낿();
 
@@ -43,7 +43,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냶()
+        public override 낙.VendorBuilder 냶()
         {
             base.냶();
 
@@ -57,7 +57,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낰()
+        public override 낙.VendorBuilder 낰()
         {
             // The base limiters are created first. Portfolio margin then replaces only the trading
             // limiter, combining the portfolio, spot and both margin rules.
@@ -69,7 +69,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낣()
+        public override 낙.VendorBuilder 낣()
         {
             this.낒냺냐 = new BinanceMarginMarketDataClient(new BinanceClientConfig()
             {
@@ -84,7 +84,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냯()
+        public override 낙.VendorBuilder 냯()
         {
             var clientConfig = new BinanceClientConfig()
             {
@@ -102,7 +102,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냬()
+        public override 낙.VendorBuilder 냬()
         {
             base.냬();
 
@@ -111,7 +111,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 납()
+        public override 낙.VendorBuilder 납()
         {
             this.낒냺냁 = new 낗낷(this.낒냺냻)
             {
@@ -122,7 +122,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낷()
+        public override 낙.VendorBuilder 낷()
         {
             if (this.낒냺낵.IsPortfolioMargin)
                 this.낒냺냱 = new 낗냋((IBinanceTradingClient)this.낒냺냝, this.낒냺냻, this.낒냺낾);
@@ -132,7 +132,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냂()
+        public override 낙.VendorBuilder 냂()
         {
             this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
             {
@@ -143,7 +143,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낤()
+        public override 낙.VendorBuilder 낤()
         {
             var symbolVendor = new 낗냘(this.낒냺낶)
             {
@@ -164,7 +164,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냭()
+        public override 낙.VendorBuilder 냭()
         {
             if (this.낒냺낵.ConnectionType != a.co.냡())
                 return this;

@@ -10,7 +10,7 @@ namespace 낙
 	/// Keeps the latest trade time per symbol and persists it as JSON so recently traded symbols
 	/// survive restarts.
 	/// </summary>
-	internal class 낙냊
+	internal class UserActivityObserver
 	{
 		public const string 낒넆낶 = "./../../../Temp/Binance/UserActivity";
 
@@ -36,7 +36,7 @@ namespace 낙
 			}
 		}
 
-		public 낙냊(string name)
+		public UserActivityObserver(string name)
 		{
 			_filePath = a.co.낒냷() + name + a.co.낒냌();
 			_tradeInfoBySymbol = new Dictionary<string, 낙냰>();

@@ -9,27 +9,27 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
-/// Connection builder for USDT-margined futures (the base of the COIN-M builder 낗남, src/_/__.6.cs, which overrides
-/// each step with the coin-margined clients, rules and endpoints): written from what 낗남 and the base steps call.
+/// Connection builder for USDT-margined futures (the base of the COIN-M builder CoinFuturesVendorBuilder, src/_/__.6.cs, which overrides
+/// each step with the coin-margined clients, rules and endpoints): written from what CoinFuturesVendorBuilder and the base steps call.
 /// The USDT-M endpoints, limits and limiter, the USDT-M clients, the futures message factory BinanceOrderFactory, the futures market
-/// data vendor 낗냞 (contract symbols), and with keys the futures trading vendor on the account's listen-key stream.
+/// data vendor FuturesMarketDataVendor (contract symbols), and with keys the futures trading vendor on the account's listen-key stream.
 /// </summary>
-internal class 낗냖 : 낗납
+internal class UsdtFuturesVendorBuilder : VendorBuilderBase
 {
     /// <summary>
     /// The live USDT-M endpoints (REST, and WebSocket without the stream path the base config appends). Their texts are
     /// hidden strings absent from the sources (markers here); a run points the connection at another server.
     /// </summary>
-    internal static string RestEndpoint { get; set; } = "{낗냖.RestEndpoint}";
+    internal static string RestEndpoint { get; set; } = "{UsdtFuturesVendorBuilder.RestEndpoint}";
 
-    internal static string WssEndpoint { get; set; } = "{낗냖.WssEndpoint}";
+    internal static string WssEndpoint { get; set; } = "{UsdtFuturesVendorBuilder.WssEndpoint}";
 
-    public 낗냖(IList<SettingItem> settings)
+    public UsdtFuturesVendorBuilder(IList<SettingItem> settings)
         : base(settings)
     {
     }
 
-    public override 낙.낙냛 낿()
+    public override 낙.VendorBuilder 낿()
     {
         base.낿();
 
@@ -41,7 +41,7 @@ internal class 낗냖 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 낒()
+    public override 낙.VendorBuilder 낒()
     {
         base.낒();
 
@@ -56,7 +56,7 @@ internal class 낗냖 : 낗납
     }
 
     /// <summary>The futures stream limits (as the COIN-M form asks them: 200 requests a second, 50 streams a connection).</summary>
-    public override 낙.낙냛 넌()
+    public override 낙.VendorBuilder 넌()
     {
         this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
         this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
@@ -64,7 +64,7 @@ internal class 낗냖 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 낰()
+    public override 낙.VendorBuilder 낰()
     {
         this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
         this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
@@ -72,7 +72,7 @@ internal class 낗냖 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 낣()
+    public override 낙.VendorBuilder 낣()
     {
         this.낒냺냐 = new BinanceUsdtMFuturesMarketDataClient(new BinanceClientConfig
         {
@@ -86,7 +86,7 @@ internal class 낗냖 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 냯()
+    public override 낙.VendorBuilder 냯()
     {
         this.낒냺냝 = new BinanceUsdtMFuturesTradingClient(new BinanceClientConfig
         {
@@ -102,7 +102,7 @@ internal class 낗냖 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 냬()
+    public override 낙.VendorBuilder 냬()
     {
         base.냬();
 
@@ -112,7 +112,7 @@ internal class 낗냖 : 낗납
     }
 
     /// <summary>The futures message factory, with the futures account worker and the close-order worker.</summary>
-    public override 낙.낙냛 납()
+    public override 낙.VendorBuilder 납()
     {
         this.낒냺냁 = new BinanceOrderFactory(this.낒냺냻)
         {
@@ -123,7 +123,7 @@ internal class 낗냖 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 냂()
+    public override 낙.VendorBuilder 냂()
     {
         this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
         {
@@ -134,9 +134,9 @@ internal class 낗냖 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 낤()
+    public override 낙.VendorBuilder 낤()
     {
-        var symbolVendor = new 낗냞(this.낒냺낶)
+        var symbolVendor = new FuturesMarketDataVendor(this.낒냺낶)
         {
             ApiClient = this.낒냺냐,
             Context = this.낒냺냻,
@@ -164,7 +164,7 @@ internal class 낗냖 : 낗납
     /// history loading strategies. The balance calculators (as COIN-M's factory gives them) are the futures balance
     /// calculator's: the initial margin in the symbol's quoting currency.
     /// </summary>
-    public override 낙.낙냛 냭()
+    public override 낙.VendorBuilder 냭()
     {
         if (this.낒냺낵.ConnectionType != a.co.냡())
             return this;

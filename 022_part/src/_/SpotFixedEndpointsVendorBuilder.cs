@@ -15,15 +15,15 @@ namespace 낗
     /// Connection builder for spot. Endpoints are fixed, and the only user settings read are the
     /// connection type and the keys.
     /// </summary>
-    class 낗낚 : 낗냴
+    class SpotFixedEndpointsVendorBuilder : SpotVendorBuilder
     {
         override private protected string DefaultApiKey => a.co.냎냹();
 
-        public 낗낚(IList<SettingItem> settings) : base(settings)
+        public SpotFixedEndpointsVendorBuilder(IList<SettingItem> settings) : base(settings)
         {
         }
 
-        public override 낙.낙냛 낿()
+        public override 낙.VendorBuilder 낿()
         {
             // This replaces the base endpoint setup instead of extending it. Test and
             // portfolio-margin endpoints are never chosen here.
@@ -42,7 +42,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냶()
+        public override 낙.VendorBuilder 냶()
         {
             // Both stream kinds use the plain adapter, so the trading stream does not receive the
             // secret key.
@@ -51,7 +51,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낷()
+        public override 낙.VendorBuilder 낷()
         {
             this.낒냺냱 = new 낗냋(this.낒냺냝, this.낒냺냻, this.낒냺낾);
             return this;
@@ -60,7 +60,7 @@ namespace 낗
         /// This empty override means spot never creates the external market data vendor that margin
         /// and coin futures build.
         /// </summary>
-        public override 낙.낙냛 냂()
+        public override 낙.VendorBuilder 냂()
         {
             return this;
         }

@@ -24,7 +24,7 @@ namespace 낗
     /// Connection builder for coin-margined futures. Each override fills one part of the shared
     /// state and returns this, so the steps can be chained.
     /// </summary>
-    class 낗남 : 낗냖
+    class CoinFuturesVendorBuilder : UsdtFuturesVendorBuilder
     {
         /// <summary>The live COIN-M endpoints (hidden strings); a run can point the connection at another server here.</summary>
         internal static new string RestEndpoint { get; set; } = a.co.냎냘();
@@ -36,11 +36,11 @@ namespace 낗
 
         internal static string PortfolioMarginWssEndpoint { get; set; } = a.co.냎냧();
 
-        public 낗남(IList<SettingItem> settings) : base(settings)
+        public CoinFuturesVendorBuilder(IList<SettingItem> settings) : base(settings)
         {
         }
 
-        public override 낙.낙냛 낿()
+        public override 낙.VendorBuilder 낿()
         {
             base.낿();
 
@@ -81,7 +81,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낒()
+        public override 낙.VendorBuilder 낒()
         {
             base.낒();
 
@@ -99,7 +99,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 넌()
+        public override 낙.VendorBuilder 넌()
         {
             // Both stream managers get the same limits: 50 subscriptions per connection and 200
             // requests per second (the stream manager sets no cap on connections).
@@ -109,7 +109,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낰()
+        public override 낙.VendorBuilder 낰()
         {
             this.낒냺낓 = BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
             // The trading limiter follows the portfolio-margin rule only when that mode is on.
@@ -119,7 +119,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낣()
+        public override 낙.VendorBuilder 낣()
         {
             // The market data client uses a fixed API key, not the user's key, and is rate-limited
             // by the market data limiter.
@@ -136,7 +136,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냯()
+        public override 낙.VendorBuilder 냯()
         {
             var clientConfig = new BinanceClientConfig()
             {
@@ -155,7 +155,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냬()
+        public override 낙.VendorBuilder 냬()
         {
             base.냬();
 
@@ -164,7 +164,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 납()
+        public override 낙.VendorBuilder 납()
         {
             // Portfolio margin swaps in its own account worker and close-order worker. All other
             // factory behaviour stays the same.
@@ -179,7 +179,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냂()
+        public override 낙.VendorBuilder 냂()
         {
             this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
             {
@@ -190,9 +190,9 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 낤()
+        public override 낙.VendorBuilder 낤()
         {
-            var symbolVendor = new 낗냞(this.낒냺낶)
+            var symbolVendor = new FuturesMarketDataVendor(this.낒냺낶)
             {
                 ApiClient = this.낒냺냐,
                 Context = this.낒냺냻,
@@ -213,7 +213,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.낙냛 냭()
+        public override 낙.VendorBuilder 냭()
         {
             // History loaders and the account vendor are set up only for this connection type. Any
             // other type returns early and leaves them unset.

@@ -5,7 +5,7 @@ using TradingPlatform.BusinessLayer;
 
 namespace 낗
 {
-    internal class 낗냬(
+    internal class FuturesOrderBookProvider(
         IBinanceMarketDataClient binanceClient,
         낙.VendorContext vendorContext,
         낙.VendorFactory binanceSpotMarketDataClient) : 낙냷(binanceClient, vendorContext, binanceSpotMarketDataClient)

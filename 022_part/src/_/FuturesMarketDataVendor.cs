@@ -21,7 +21,7 @@ namespace 낗
     /// <summary>
     /// Vendor service instance.
     /// </summary>
-    internal class 낗냞 : 낗낒
+    internal class FuturesMarketDataVendor : MarketDataVendorBase
     {
         /// <summary>
         /// Symbols with subscribed <see cref="SubscribeQuoteType.Last"/>, and OpenInterest.
@@ -60,7 +60,7 @@ namespace 낗
         };
 
         /// <inheritdoc />
-        public 낗냞(StreamConnectionManagerConfig config)
+        public FuturesMarketDataVendor(StreamConnectionManagerConfig config)
             : base(config)
         {
             this.openInterestSymbols = new List<string>();

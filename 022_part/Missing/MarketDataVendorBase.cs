@@ -14,21 +14,21 @@ using TradingPlatform.BusinessLayer.Utils;
 using HistoryGateway.Client.Models;
 
 /// <summary>
-/// Base of the market data sub-vendors (SpotMarketDataVendor, 낗냞 futures, MarginMarketDataVendor): on connect it
+/// Base of the market data sub-vendors (SpotMarketDataVendor, FuturesMarketDataVendor futures, MarginMarketDataVendor): on connect it
 /// loads the exchange info into the context's cache and joins the market stream manager; it gives the symbols,
 /// assets, exchanges and symbol types of the cache, subscribes and unsubscribes the streams its subclasses name for
 /// a symbol, turns stream messages into the platform's messages and loads history bars from the candles. It connects
 /// 064's external history source (the older base's way, BinanceMarketDataVendorBase): ticks older than its native
 /// period and volume analysis come from the program's history service, newer ticks from the exchange.
 /// </summary>
-internal abstract class 낗낒 : BinanceVendorBase, ISymbolVendor, IQuoteVendor, IHistoryVendor, IVolumeAnalysisVendor, IStreamListener
+internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor, IQuoteVendor, IHistoryVendor, IVolumeAnalysisVendor, IStreamListener
 {
     /// <summary>The exchange gives at most this many candles a request.</summary>
     private const int CandlesPerRequest = 1000;
 
     private readonly ConcurrentDictionary<string, 낙냷> orderBooks = new();
 
-    protected 낗낒(StreamConnectionManagerConfig config)
+    protected MarketDataVendorBase(StreamConnectionManagerConfig config)
         : base(config)
     {
     }

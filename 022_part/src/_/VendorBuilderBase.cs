@@ -6,7 +6,7 @@ namespace 낗
     using 낙;
     using TradingPlatform.BusinessLayer;
 
-    internal abstract class 낗납 : 낙냛
+    internal abstract class VendorBuilderBase : VendorBuilder
     {
         private protected string 낒냺넑;
         private protected 낙냃 낒냺낵;
@@ -33,22 +33,22 @@ namespace 낗
         private protected TradingPlatform.BusinessLayer.Integration.ITradingVendor 낒냺낫;
         private protected readonly IList<TradingPlatform.BusinessLayer.SettingItem> 낒냺넊;
 
-        public abstract 낙냛 넌();
-        public abstract 낙냛 낰();
-        public abstract 낙냛 낣();
-        public abstract 낙냛 납();
-        public abstract 낙냛 냂();
-        public abstract 낙냛 낤();
-        public abstract 낙냛 냭();
+        public abstract VendorBuilder 넌();
+        public abstract VendorBuilder 낰();
+        public abstract VendorBuilder 낣();
+        public abstract VendorBuilder 납();
+        public abstract VendorBuilder 냂();
+        public abstract VendorBuilder 낤();
+        public abstract VendorBuilder 냭();
 
-        static 낗납()
+        static VendorBuilderBase()
         {
             // Set once per process, before any limiter is used, so request-rate windows follow the
             // terminal's clock rather than the machine clock.
             BinanceAPI.Clients.Business.BinanceApiLimiter.UtcTimeFunc = () => TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow;
         }
 
-        protected 낗납(IList<TradingPlatform.BusinessLayer.SettingItem> settings)
+        protected VendorBuilderBase(IList<TradingPlatform.BusinessLayer.SettingItem> settings)
         {
             낒냺넊 = settings;
         }
@@ -58,11 +58,11 @@ namespace 낗
         /// markers in this fixed order. A name containing more than one marker gets the first
         /// match. A name with no marker throws, with the name appended to the message.
         /// </summary>
-        public static 낙냛 낿(string connectionName, IList<TradingPlatform.BusinessLayer.SettingItem> settings)
+        public static VendorBuilder 낿(string connectionName, IList<TradingPlatform.BusinessLayer.SettingItem> settings)
         {
             if (connectionName.Contains(a.co.낛()))
             {
-                return new 낗남(settings)
+                return new CoinFuturesVendorBuilder(settings)
                 {
                     낒냺넑 = connectionName,
                 };
@@ -70,7 +70,7 @@ namespace 낗
 
             if (connectionName.Contains(a.co.낫()))
             {
-                return new 낗냖(settings)
+                return new UsdtFuturesVendorBuilder(settings)
                 {
                     낒냺넑 = connectionName,
                 };
@@ -78,7 +78,7 @@ namespace 낗
 
             if (connectionName.Contains(a.co.냩()))
             {
-                return new 낗낺(settings)
+                return new MarginVendorBuilder(settings)
                 {
                     낒냺넑 = connectionName,
                 };
@@ -86,7 +86,7 @@ namespace 낗
 
             if (connectionName.Contains(a.co.냠()))
             {
-                return new 낗낚(settings)
+                return new SpotFixedEndpointsVendorBuilder(settings)
                 {
                     낒냺넑 = connectionName,
                 };
@@ -94,7 +94,7 @@ namespace 낗
 
             if (connectionName.Contains(a.co.넁()))
             {
-                return new 낗냴(settings)
+                return new SpotVendorBuilder(settings)
                 {
                     낒냺넑 = connectionName,
                 };
@@ -108,7 +108,7 @@ namespace 낗
         /// is read with GetValue, without a default, so it is expected to be present in the
         /// settings.
         /// </summary>
-        public virtual 낙냛 낿()
+        public virtual VendorBuilder 낿()
         {
             낒냺낵 = new 낙냃
             {
@@ -134,7 +134,7 @@ namespace 낗
         /// history page sizes are fixed at 1000. The loader ends a slice on any page that does not
         /// hold exactly that many items.
         /// </summary>
-        public virtual 낙냛 낒()
+        public virtual VendorBuilder 낒()
         {
             낒냺냜 = new 낙냳
             {
@@ -169,7 +169,7 @@ namespace 낗
         /// everything that receives it (stream configs, adapters, context) gets null. This must run
         /// after the options are built, and before the stream configs and the context are built.
         /// </summary>
-        public 낙냛 낭()
+        public VendorBuilder 낭()
         {
             if (낒냺냜.IsTraceLogsEnabled)
             {
@@ -179,7 +179,7 @@ namespace 낗
             return this;
         }
 
-        public virtual 낙냛 냶()
+        public virtual VendorBuilder 냶()
         {
             낒냺낕 = new StreamConnectionManager.Business.StreamAdapterFactory(CreateMarketDataAdapter);
             낒냺낢 = new StreamConnectionManager.Business.StreamAdapterFactory(CreateTradingAdapter);
@@ -193,7 +193,7 @@ namespace 낗
         /// hours. Keys whose topic equals the excluded topic are never re-subscribed after a
         /// reconnect.
         /// </summary>
-        public virtual 낙냛 냎()
+        public virtual VendorBuilder 냎()
         {
             낒냺낶 = new StreamConnectionManager.Models.StreamConnectionManagerConfig
             {
@@ -218,12 +218,12 @@ namespace 낗
             return this;
         }
 
-        public virtual 낙냛 냯()
+        public virtual VendorBuilder 냯()
         {
             return this;
         }
 
-        public virtual 낙냛 냬()
+        public virtual VendorBuilder 냬()
         {
             // The context gets delegates rather than data, so tickers are fetched on demand with
             // whatever token the caller supplies.
@@ -241,7 +241,7 @@ namespace 낗
         /// Needs the trading client, the context and the trading stream config to be built already.
         /// A null here is captured as is.
         /// </summary>
-        public virtual 낙냛 낷()
+        public virtual VendorBuilder 낷()
         {
             낒냺냱 = new 낗냋(낒냺냝, 낒냺냻, 낒냺낾);
 
@@ -316,7 +316,7 @@ namespace 낗
 
         private protected 낙냷 냣()
         {
-            return new 낗냬(낒냺냐, 낒냺냻, 낒냺냁);
+            return new FuturesOrderBookProvider(낒냺냐, 낒냺냻, 낒냺냁);
         }
 
         private T GetSettingValue<T>(string name, T defaultValue)

@@ -7,21 +7,21 @@ using StreamConnectionManager.Models;
 using TradingPlatform.BusinessLayer;
 
 /// <summary>
-/// Connection builder for spot (the base of the minimal spot builder 낗낚 and of margin 낗낺): the spot or testnet
+/// Connection builder for spot (the base of the minimal spot builder SpotFixedEndpointsVendorBuilder and of margin MarginVendorBuilder): the spot or testnet
 /// endpoints, spot limits and limiters, the spot clients, the spot message factory and the spot market data vendor.
 /// The trading sub-vendor is SpotTradingVendor (on BinanceTradingVendorBase), with the account's user-data stream.
 /// </summary>
-internal class 낗냴 : 낗납
+internal class SpotVendorBuilder : VendorBuilderBase
 {
     /// <summary>
     /// The live spot endpoints (REST, and WebSocket without the stream path the base config appends). Their texts are
-    /// hidden strings, the same 낗낚 uses; a run can point the connection at another server here.
+    /// hidden strings, the same SpotFixedEndpointsVendorBuilder uses; a run can point the connection at another server here.
     /// </summary>
     internal static string RestEndpoint { get; set; } = a.co.냎넉();
 
     internal static string WssEndpoint { get; set; } = a.co.냎낥();
 
-    public 낗냴(IList<SettingItem> settings)
+    public SpotVendorBuilder(IList<SettingItem> settings)
         : base(settings)
     {
     }
@@ -29,7 +29,7 @@ internal class 낗냴 : 낗납
     /// <summary>The key public market data is asked with: none, spot market data needs no key.</summary>
     private protected virtual string DefaultApiKey => null;
 
-    public override 낙.낙냛 낿()
+    public override 낙.VendorBuilder 낿()
     {
         base.낿();
 
@@ -47,7 +47,7 @@ internal class 낗냴 : 낗납
     /// The spot feed: the history service's instruments of this feed are the ones 064 serves (the older spot settings'
     /// Loc.BinanceCom; a marker here).
     /// </summary>
-    public override 낙.낙냛 낒()
+    public override 낙.VendorBuilder 낒()
     {
         base.낒();
         this.낒냺냜.FeedName = global::BinanceVendor.Resources.BinanceCom;
@@ -56,7 +56,7 @@ internal class 낗냴 : 낗납
     }
 
     /// <summary>The exchange's spot stream limits: 5 requests a second, 1024 streams a connection.</summary>
-    public override 낙.낙냛 넌()
+    public override 낙.VendorBuilder 넌()
     {
         this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
         this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
@@ -65,10 +65,10 @@ internal class 낗냴 : 낗납
     }
 
     /// <summary>
-    /// Market data and trading share the spot and margin (/sapi) rules, each with its own budget: the margin builder 낗낺
+    /// Market data and trading share the spot and margin (/sapi) rules, each with its own budget: the margin builder MarginVendorBuilder
     /// takes its limiters from here.
     /// </summary>
-    public override 낙.낙냛 낰()
+    public override 낙.VendorBuilder 낰()
     {
         this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
         this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
@@ -76,7 +76,7 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 낣()
+    public override 낙.VendorBuilder 낣()
     {
         this.낒냺냐 = new BinanceSpotMarketDataClient(new BinanceClientConfig
         {
@@ -91,7 +91,7 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 냯()
+    public override 낙.VendorBuilder 냯()
     {
         this.낒냺냝 = new BinanceSpotTradingClient(new BinanceClientConfig
         {
@@ -107,7 +107,7 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 냬()
+    public override 낙.VendorBuilder 냬()
     {
         base.냬();
 
@@ -116,14 +116,14 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 납()
+    public override 낙.VendorBuilder 납()
     {
         this.낒냺냁 = new 낗냂(this.낒냺냻);
 
         return this;
     }
 
-    public override 낙.낙냛 냂()
+    public override 낙.VendorBuilder 냂()
     {
         this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
         {
@@ -134,7 +134,7 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 낤()
+    public override 낙.VendorBuilder 낤()
     {
         var symbolVendor = new SpotMarketDataVendor(this.낒냺낶)
         {
@@ -162,7 +162,7 @@ internal class 낗냴 : 낗납
     internal static string UserDataWssEndpoint { get; set; } = BinanceAPI.Business.BinanceAccountStreamConnectionAdapter.BaseSpotUserWssEndpoint;
 
     /// <summary>The trading streams are the account's: signed with the secret key, on the user-data endpoint.</summary>
-    public override 낙.낙냛 냶()
+    public override 낙.VendorBuilder 냶()
     {
         base.냶();
         this.낒냺낢 = new StreamConnectionManager.Business.StreamAdapterFactory(endpoint =>
@@ -171,7 +171,7 @@ internal class 낗냴 : 낗납
         return this;
     }
 
-    public override 낙.낙냛 냎()
+    public override 낙.VendorBuilder 냎()
     {
         base.냎();
         this.낒냺낾 = this.낒냺낾 with { Endpoint = UserDataWssEndpoint };
@@ -180,7 +180,7 @@ internal class 낗냴 : 낗납
     }
 
     /// <summary>The spot account's stream: subscribed on the WebSocket API under the API key.</summary>
-    public override 낙.낙냛 낷()
+    public override 낙.VendorBuilder 낷()
     {
         this.낒냺냱 = new global::BinanceVendor.StreamProviders.UserDataStreams.SpotUserDataStream(this.낒냺냻, this.낒냺낾);
 
@@ -188,7 +188,7 @@ internal class 낗냴 : 낗납
     }
 
     /// <summary>The spot trading sub-vendor, with the keys' account; a connection without keys has no trading.</summary>
-    public override 낙.낙냛 냭()
+    public override 낙.VendorBuilder 냭()
     {
         if (string.IsNullOrEmpty(this.낒냺낵.ApiKey) || string.IsNullOrEmpty(this.낒냺낵.SecretKey))
             return this;
