@@ -118,7 +118,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
 
     public override 낙.VendorBuilder 납()
     {
-        this.낒냺냁 = new 낗냂(this.낒냺냻);
+        this.낒냺냁 = new SpotMessageFactory(this.낒냺냻);
 
         return this;
     }

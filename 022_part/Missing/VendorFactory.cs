@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
 /// Turns the exchange's models into the platform's messages and the platform's order requests into the exchange's
-/// order queries. This is the spot form; the per-market factories (낗냂 spot, BinanceOrderFactory futures, 낗낷 margin) override what
+/// order queries. This is the spot form; the per-market factories (SpotMessageFactory spot, BinanceOrderFactory futures, MarginMessageFactory margin) override what
 /// differs.
 /// </summary>
 internal partial class VendorFactory

@@ -2,7 +2,7 @@ namespace 낙;
 
 using TradingPlatform.BusinessLayer;
 
-// The wallet transfer (낙냌) calls the part's form helpers under their hidden names.
+// The wallet transfer (WalletTransferOperation) calls the part's form helpers under their hidden names.
 
 /// <summary>VendorSettingsExtensions.TryGetSetting under its hidden name.</summary>
 internal static class 낙넀

@@ -27,7 +27,7 @@ public sealed class WalletTransferTests
     {
         var account = fixture.Server.Trading.AddAccount(ApiKey, SecretKey, new Dictionary<string, decimal> { ["USDT"] = 1000m, ["BTC"] = 1m });
         account.FuturesWallets["um"] = new() { ["USDT"] = new Balance { Free = 5m } };
-        낙.낙냌.SpotRestEndpoint = 낙.낙냌.UsdtFuturesRestEndpoint = 낙.낙냌.CoinFuturesRestEndpoint = fixture.Server.BaseAddress;
+        낙.WalletTransferOperation.SpotRestEndpoint = 낙.WalletTransferOperation.UsdtFuturesRestEndpoint = 낙.WalletTransferOperation.CoinFuturesRestEndpoint = fixture.Server.BaseAddress;
         낗.SpotVendorBuilder.UserDataWssEndpoint = fixture.Server.WsApiAddress;
         var info = Core.Instance.Connections.ConnectionsInfo.Single(i => i.VendorName == "{냇}" && i.Name == "{넁}");
         var connection = Core.Instance.Connections.CreateConnection(info, new List<SettingItem>

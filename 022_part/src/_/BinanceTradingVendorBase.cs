@@ -104,7 +104,7 @@ namespace 낗
 				}
 				if (!base.Context.ConnectionSettings.IsPortfolioMargin)
 				{
-					this.accountOperationHandler = new 낙.낙냌(base.Context, new Action<Message>(this.PushMessage));
+					this.accountOperationHandler = new 낙.WalletTransferOperation(base.Context, new Action<Message>(this.PushMessage));
 				}
 			}
 			connectingProgress.Report(a.co.넌낭());
@@ -662,7 +662,7 @@ namespace 낗
 			if (!string.IsNullOrEmpty(symbolId) && base.Context.Cache.Symbols.TryGetValue(symbolId, out binanceSymbol) && value != default(DateTime) && value2 != default(DateTime))
 			{
 				// The builder pages requests by time window with up to 1000 records each.
-				낙.낙낧<BinanceOrder> operationBuilder = new 낙.낙낧<BinanceOrder>(base.Context, new 낙.낙냲<BinanceOrder>((startTime, endTime, token) => this.ApiClient.GetAllOrdersAsync(new BinanceAccountTradesQueryParams
+				낙.PagedHistoryLoader<BinanceOrder> operationBuilder = new 낙.PagedHistoryLoader<BinanceOrder>(base.Context, new 낙.낙냲<BinanceOrder>((startTime, endTime, token) => this.ApiClient.GetAllOrdersAsync(new BinanceAccountTradesQueryParams
 				{
 					Symbol = symbolId,
 					StartTime = new long?(startTime),
@@ -742,7 +742,7 @@ namespace 낗
 			BinanceSymbol binanceSymbol;
 			if (!string.IsNullOrEmpty(symbolId) && base.Context.Cache.Symbols.TryGetValue(symbolId, out binanceSymbol) && value != default(DateTime) && value2 != default(DateTime))
 			{
-				낙.낙낧<BinanceAccountTrade> operationBuilder = new 낙.낙낧<BinanceAccountTrade>(base.Context, new 낙.낙냲<BinanceAccountTrade>((startTime, endTime, token) => this.ApiClient.GetAccountTradesAsync(new BinanceAccountTradesQueryParams
+				낙.PagedHistoryLoader<BinanceAccountTrade> operationBuilder = new 낙.PagedHistoryLoader<BinanceAccountTrade>(base.Context, new 낙.낙냲<BinanceAccountTrade>((startTime, endTime, token) => this.ApiClient.GetAccountTradesAsync(new BinanceAccountTradesQueryParams
 				{
 					Symbol = symbolId,
 					StartTime = new long?(startTime),
@@ -1156,7 +1156,7 @@ namespace 낗
 				}
 				// Recording the id in ClosedOrders stops CheckOrders from re-adding the order if a
 				// later open-orders snapshot still lists it.
-				낙.낙낪.ClosedOrders.Add(messageCloseOrder.OrderId);
+				낙.VendorCache.ClosedOrders.Add(messageCloseOrder.OrderId);
 				base.PushMessage(messageCloseOrder);
 			}
 			if (messageOrderHistory != null && isNewEvent)
@@ -1283,7 +1283,7 @@ namespace 낗
 								BinanceOrder binanceOrder;
 								// Skips ids already closed locally to avoid resurrecting an order
 								// whose close raced with the snapshot.
-								if (낙.낙낪.ClosedOrders.Contains(text) || !dictionary.TryGetValue(text, out binanceOrder))
+								if (낙.VendorCache.ClosedOrders.Contains(text) || !dictionary.TryGetValue(text, out binanceOrder))
 								{
 									continue;
 								}
@@ -1527,7 +1527,7 @@ namespace 낗
 			return result;
 		}
 
-		private 낙.낙냌 accountOperationHandler;
+		private 낙.WalletTransferOperation accountOperationHandler;
 
 		private readonly HashSet<OrderEvent> recentOrderEvents;
 

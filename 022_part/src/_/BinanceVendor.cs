@@ -120,7 +120,7 @@ namespace 낙
     /// </summary>
     internal class BinanceVendorServices
     {
-        private readonly 낙냃 connectionSettings;
+        private readonly BinanceConnectionInfo connectionSettings;
         /// <summary>
         /// Market data and trading have separate limiters, so heavy quote traffic does not consume
         /// the trading budget.
@@ -138,7 +138,7 @@ namespace 낙
 
         #region Properties
 
-        public 낙냃 ConnectionSettings { get => connectionSettings; init => connectionSettings = value; }
+        public BinanceConnectionInfo ConnectionSettings { get => connectionSettings; init => connectionSettings = value; }
         public BinanceApiLimiter MarketDataApiLimiter { get => marketDataApiLimiter; init => marketDataApiLimiter = value; }
         public BinanceApiLimiter TradingApiLimiter { get => tradingApiLimiter; init => tradingApiLimiter = value; }
         public BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient MarketDataApiClient { get => marketDataApiClient; init => marketDataApiClient = value; }

@@ -168,7 +168,7 @@ namespace 낗
         {
             // Portfolio margin swaps in its own account worker and close-order worker. All other
             // factory behaviour stays the same.
-            this.낒냺냁 = new 낗냄(this.낒냺냻)
+            this.낒냺냁 = new CoinFuturesOrderFactory(this.낒냺냻)
             {
                 AccountWorker = this.낒냺낵.IsPortfolioMargin ?
                     (IBinanceFactoryWorker<낙.VendorContext, MessageAccount>)new 낗냣() :
@@ -282,8 +282,8 @@ namespace 낗
                 SymbolVendor = this.낒냺낔,
                 AccountCalculator = new 낗낙(this.낒냺냻),
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
-                AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
-                AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
+                AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.SymbolHistoryLoader<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
+                AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.SymbolHistoryLoader<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
                 AccountStreamProcessor = this.낒냺냱
             };
 

@@ -12,7 +12,7 @@ namespace 낙;
 /// </summary>
 internal class MarginBalanceCalculator : MultiAssetBalanceCalculator
 {
-	private readonly 낙낪 _context;
+	private readonly VendorCache _context;
 	private readonly BinanceMaxBorrowableProvider _maxBorrowableProvider;
 
 	private string _marginType;
@@ -31,7 +31,7 @@ internal class MarginBalanceCalculator : MultiAssetBalanceCalculator
 	/// Рассчитывает наибольшее доступное количество инструмента,
 	/// на который текущий счет может выставить ордер.
 	/// </summary>
-	public MarginBalanceCalculator(낙낪 context, BinanceMaxBorrowableProvider maxBorrowableProvider)
+	public MarginBalanceCalculator(VendorCache context, BinanceMaxBorrowableProvider maxBorrowableProvider)
 	{
 		this._context = context;
 		this._maxBorrowableProvider = maxBorrowableProvider;

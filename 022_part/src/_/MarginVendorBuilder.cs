@@ -113,7 +113,7 @@ namespace 낗
 
         public override 낙.VendorBuilder 납()
         {
-            this.낒냺냁 = new 낗낷(this.낒냺냻)
+            this.낒냺냁 = new MarginMessageFactory(this.낒냺냻)
             {
                 AccountWorker = new 낗난(),
                 CloseOrderWorker = new 낙냢(this.낒냺냻),
@@ -125,7 +125,7 @@ namespace 낗
         public override 낙.VendorBuilder 낷()
         {
             if (this.낒냺낵.IsPortfolioMargin)
-                this.낒냺냱 = new 낗냋((IBinanceTradingClient)this.낒냺냝, this.낒냺냻, this.낒냺낾);
+                this.낒냺냱 = new SpotListenKeyUserDataStream((IBinanceTradingClient)this.낒냺냝, this.낒냺냻, this.낒냺낾);
             else
                 this.낒냺냱 = new 낗낟(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺낾);
 
@@ -172,7 +172,7 @@ namespace 낗
             // The max-borrowable provider is shared by the factory, the balance calculators and
             // the account vendor. It is built before them so all three use the same instance.
             var benifit = new BinanceMaxBorrowableProvider(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺냻.ConnectionCancellation);
-            (this.낒냺냁 as 낗낷)?.낿(benifit);
+            (this.낒냺냁 as MarginMessageFactory)?.낿(benifit);
 
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {
@@ -225,8 +225,8 @@ namespace 낗
                 SymbolVendor = this.낒냺낔,
                 MaxBorrowableProvider = benifit,
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
-                AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.낙넂<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
-                AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.낙넂<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
+                AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.SymbolHistoryLoader<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
+                AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.SymbolHistoryLoader<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
                 AccountStreamProcessor = this.낒냺냱
             };
 

@@ -27,7 +27,7 @@ namespace 낗
         {
             // This replaces the base endpoint setup instead of extending it. Test and
             // portfolio-margin endpoints are never chosen here.
-            this.낒냺낵 = new 낙.낙냃()
+            this.낒냺낵 = new 낙.BinanceConnectionInfo()
             {
                 BaseMarketDataRestEndpoint = a.co.냎넉(),
                 BaseTradingRestEndpoint = a.co.냎넉(),
@@ -53,7 +53,7 @@ namespace 낗
 
         public override 낙.VendorBuilder 낷()
         {
-            this.낒냺냱 = new 낗냋(this.낒냺냝, this.낒냺냻, this.낒냺낾);
+            this.낒냺냱 = new SpotListenKeyUserDataStream(this.낒냺냝, this.낒냺냻, this.낒냺낾);
             return this;
         }
         /// <summary>

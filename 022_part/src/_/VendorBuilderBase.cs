@@ -9,7 +9,7 @@ namespace 낗
     internal abstract class VendorBuilderBase : VendorBuilder
     {
         private protected string 낒냺넑;
-        private protected 낙냃 낒냺낵;
+        private protected BinanceConnectionInfo 낒냺낵;
         private protected StreamConnectionManager.Abstractions.IDebugLogger 낒냺났;
         private protected StreamConnectionManager.Models.StreamConnectionManagerLimits 낒냺낡;
         private protected StreamConnectionManager.Models.StreamConnectionManagerLimits 낒냺낲;
@@ -110,7 +110,7 @@ namespace 낗
         /// </summary>
         public virtual VendorBuilder 낿()
         {
-            낒냺낵 = new 낙냃
+            낒냺낵 = new BinanceConnectionInfo
             {
                 ApiKey = 낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌냉()),
                 SecretKey = 낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌넆()),
@@ -243,7 +243,7 @@ namespace 낗
         /// </summary>
         public virtual VendorBuilder 낷()
         {
-            낒냺냱 = new 낗냋(낒냺냝, 낒냺냻, 낒냺낾);
+            낒냺냱 = new SpotListenKeyUserDataStream(낒냺냝, 낒냺냻, 낒냺낾);
 
             return this;
         }

@@ -16,16 +16,16 @@ namespace 낙
             set => vendorName = value;
         }
 
-        private readonly 낙낪 cache;
+        private readonly VendorCache cache;
 
-        public 낙낪 Cache { get => cache; }
+        public VendorCache Cache { get => cache; }
 
 
         /// <summary>
         /// Init-only, so the connection settings are fixed once the context is built.
         /// </summary>
-        private readonly 낙냃 connectionSettings;
-        public 낙냃 ConnectionSettings
+        private readonly BinanceConnectionInfo connectionSettings;
+        public BinanceConnectionInfo ConnectionSettings
         {
             get => connectionSettings;
             init => connectionSettings = value;

@@ -6,7 +6,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using 낙;
 
-internal class 낗냄(VendorContext context) : BinanceOrderFactory(context)
+internal class CoinFuturesOrderFactory(VendorContext context) : BinanceOrderFactory(context)
 {
     public override MessageSymbolGroup? 낒(BinanceSymbol symbol)
     {

@@ -12,9 +12,9 @@ namespace 낗
     /// debt and equity on balances, side-effect and isolated flags on order queries, and an
     /// isolated flag on open orders.
     /// </summary>
-    internal class 낗낷 : 낙.VendorFactory {
+    internal class MarginMessageFactory : 낙.VendorFactory {
         private 낙.낙나 maxBorrowableCalculator;
-        public 낗낷(낙.VendorContext context) : base(context) { }
+        public MarginMessageFactory(낙.VendorContext context) : base(context) { }
         /// <summary>
         /// Until this is called the calculator stays null, and order creation then skips automatic
         /// borrowing.

@@ -1,7 +1,7 @@
 namespace 낙;
 
 /// <summary>The endpoints, keys and kind of one connection, as the connection builders fill them in.</summary>
-internal class 낙냃
+internal class BinanceConnectionInfo
 {
     public string ApiKey { get; set; }
 

@@ -15,14 +15,14 @@ namespace 낙
     /// load order. Runs lazily: nothing is requested until enumeration starts, and stopping early
     /// skips the remaining requests and the progress reports.
     /// </summary>
-    internal class 낙낧<T0> : 낙냏<T0>
+    internal class PagedHistoryLoader<T0> : 낙냏<T0>
         where T0 : IBinanceUniqueObject
     {
         private readonly VendorContext context;
         private readonly 낙냲<T0> itemsLoader;
         private readonly int requestLimit;
 
-        public 낙낧(
+        public PagedHistoryLoader(
             VendorContext context,
             낙냲<T0> itemsLoader,
             int requestLimit)

@@ -4,8 +4,8 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 namespace 낗
 {
-    internal class 낗냂 : 낙.VendorFactory {
-        public 낗냂(낙.VendorContext context) : base(context) { }
+    internal class SpotMessageFactory : 낙.VendorFactory {
+        public SpotMessageFactory(낙.VendorContext context) : base(context) { }
         public override BinanceNewOrderQueryParams 낿(OrderRequestParameters parameters) {
             var query = base.낿(parameters);
             // For this order type, when the quantity is defined by total, the order is sent as a

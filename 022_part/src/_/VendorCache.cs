@@ -11,7 +11,7 @@ using TradingPlatform.BusinessLayer.Utils.Storage.InMemory;
 
 namespace 낙
 {
-    internal class 낙낪 : IDisposable
+    internal class VendorCache : IDisposable
     {
         private BinanceExchangeInfo exchangeInfo;
         public BinanceExchangeInfo ExchangeInfo
@@ -212,7 +212,7 @@ namespace 낙
         /// Both loaders are handed to data sources. Tickers refresh on a 5-second interval and
         /// symbol prices on a 15-second one.
         /// </summary>
-        public 낙낪(Func<CancellationToken, BinanceTicker[]> tickerLoader,
+        public VendorCache(Func<CancellationToken, BinanceTicker[]> tickerLoader,
             Func<CancellationToken, BinanceSymbolPriceTicker[]> symbolPriceLoader)
         {
             // Set here because Dispose clears it without a null check.

@@ -16,7 +16,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace 낙
 {
-	internal class 낙냌
+	internal class WalletTransferOperation
 	{
 		/// <summary>
 		/// Base for one wallet's balance view; the client is built lazily on first use so nothing
@@ -74,7 +74,7 @@ namespace 낙
 			}
 		}
 
-		private class SpotBalanceSource : 낙냌.BalanceSource
+		private class SpotBalanceSource : WalletTransferOperation.BalanceSource
 		{
 			public SpotBalanceSource(VendorContext vendor)
 				: base(vendor)
@@ -91,8 +91,8 @@ namespace 낙
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
 				// Each wallet kind has its own endpoint and limiter rules, but all share the
 				// MarginIP rule alongside their own.
-				binanceClientConfig.BaseRestEndpoint = 낙냌.SpotRestEndpoint;
-				binanceClientConfig.UtcDateTimeFunc = () => 낙냌.GetUtcNow();
+				binanceClientConfig.BaseRestEndpoint = WalletTransferOperation.SpotRestEndpoint;
+				binanceClientConfig.UtcDateTimeFunc = () => WalletTransferOperation.GetUtcNow();
 				return new BinanceSpotTradingClient(binanceClientConfig, BinanceApiLimiter.Create(a.co.냎냋(), new BinanceApiLimitsRule[2]
 				{
 					BinanceApiLimitsRule.Spot,
@@ -101,7 +101,7 @@ namespace 낙
 			}
 		}
 
-		private class UsdtFuturesBalanceSource : 낙냌.BalanceSource
+		private class UsdtFuturesBalanceSource : WalletTransferOperation.BalanceSource
 		{
 			public UsdtFuturesBalanceSource(VendorContext vendor)
 				: base(vendor)
@@ -111,8 +111,8 @@ namespace 낙
 			private protected override IBinanceTradingClient CreateClient(VendorContext vendor)
 			{
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
-				binanceClientConfig.BaseRestEndpoint = 낙냌.UsdtFuturesRestEndpoint;
-				binanceClientConfig.UtcDateTimeFunc = () => 낙냌.GetUtcNow();
+				binanceClientConfig.BaseRestEndpoint = WalletTransferOperation.UsdtFuturesRestEndpoint;
+				binanceClientConfig.UtcDateTimeFunc = () => WalletTransferOperation.GetUtcNow();
 				return new BinanceUsdtMFuturesTradingClient(binanceClientConfig, BinanceApiLimiter.Create(a.co.냎냆(), new BinanceApiLimitsRule[2]
 				{
 					BinanceApiLimitsRule.UsdtFutures,
@@ -121,7 +121,7 @@ namespace 낙
 			}
 		}
 
-		private class CoinFuturesBalanceSource : 낙냌.BalanceSource
+		private class CoinFuturesBalanceSource : WalletTransferOperation.BalanceSource
 		{
 			public CoinFuturesBalanceSource(VendorContext vendor)
 				: base(vendor)
@@ -131,8 +131,8 @@ namespace 낙
 			private protected override IBinanceTradingClient CreateClient(VendorContext vendor)
 			{
 				BinanceClientConfig binanceClientConfig = CreateConfig(vendor);
-				binanceClientConfig.BaseRestEndpoint = 낙냌.CoinFuturesRestEndpoint;
-				binanceClientConfig.UtcDateTimeFunc = () => 낙냌.GetUtcNow();
+				binanceClientConfig.BaseRestEndpoint = WalletTransferOperation.CoinFuturesRestEndpoint;
+				binanceClientConfig.UtcDateTimeFunc = () => WalletTransferOperation.GetUtcNow();
 				return new BinanceCoinMFuturesTradingClient(binanceClientConfig, BinanceApiLimiter.Create(a.co.냎날(), new BinanceApiLimitsRule[2]
 				{
 					BinanceApiLimitsRule.CoinFutures,
@@ -158,24 +158,24 @@ namespace 낙
 		/// Keyed by transfer direction: directions 1 and 2 pair spot with USDT futures, 3 and 4
 		/// pair spot with coin futures, whichever way the funds move.
 		/// </summary>
-		private readonly IDictionary<int, (낙냌.BalanceSource from, 낙냌.BalanceSource to)> _transferSources;
+		private readonly IDictionary<int, (WalletTransferOperation.BalanceSource from, WalletTransferOperation.BalanceSource to)> _transferSources;
 
 		/// <summary>
 		/// Keyed by direction to the wallet funds leave, whose balance caps the amount: 1 and 3
 		/// draw from spot, 2 from USDT futures, 4 from coin futures.
 		/// </summary>
-		private readonly IDictionary<int, 낙냌.BalanceSource> _balanceSources;
+		private readonly IDictionary<int, WalletTransferOperation.BalanceSource> _balanceSources;
 
 		private readonly Lazy<IBinanceTradingClient> _spotClient;
 
-		public 낙냌(VendorContext vendor, Action<Message> messageHandler)
+		public WalletTransferOperation(VendorContext vendor, Action<Message> messageHandler)
 		{
 			_vendor = vendor;
 			_messageHandler = messageHandler;
-			낙냌.SpotBalanceSource spot = new 낙냌.SpotBalanceSource(vendor);
-			낙냌.UsdtFuturesBalanceSource usdtFutures = new 낙냌.UsdtFuturesBalanceSource(vendor);
-			낙냌.CoinFuturesBalanceSource coinFutures = new 낙냌.CoinFuturesBalanceSource(vendor);
-			_transferSources = new Dictionary<int, (낙냌.BalanceSource from, 낙냌.BalanceSource to)>
+			WalletTransferOperation.SpotBalanceSource spot = new WalletTransferOperation.SpotBalanceSource(vendor);
+			WalletTransferOperation.UsdtFuturesBalanceSource usdtFutures = new WalletTransferOperation.UsdtFuturesBalanceSource(vendor);
+			WalletTransferOperation.CoinFuturesBalanceSource coinFutures = new WalletTransferOperation.CoinFuturesBalanceSource(vendor);
+			_transferSources = new Dictionary<int, (WalletTransferOperation.BalanceSource from, WalletTransferOperation.BalanceSource to)>
 			{
 				{
 					1,
@@ -194,7 +194,7 @@ namespace 낙
 					(spot, coinFutures)
 				}
 			};
-			_balanceSources = new Dictionary<int, 낙냌.BalanceSource>
+			_balanceSources = new Dictionary<int, WalletTransferOperation.BalanceSource>
 			{
 				{
 					1,
@@ -223,7 +223,7 @@ namespace 낙
 			{
 				SettingItem dependentItem = parameters.DependentItem;
 				SettingItemSelector inst;
-				(낙냌.BalanceSource from, 낙냌.BalanceSource to) pair;
+				(WalletTransferOperation.BalanceSource from, WalletTransferOperation.BalanceSource to) pair;
 				if ((inst = dependentItem as SettingItemSelector) != null && _transferSources.TryGetValue(direction, out pair))
 				{
 					// Fetching runs off the calling thread; the relation returns true at once and
@@ -340,7 +340,7 @@ namespace 낙
 
 		private double? GetAvailableBalance(int direction, string asset)
 		{
-			if (!_balanceSources.TryGetValue(direction, out 낙냌.BalanceSource value) || !value.TryGetBalance(asset, out var available, _vendor.ConnectionCancellation))
+			if (!_balanceSources.TryGetValue(direction, out WalletTransferOperation.BalanceSource value) || !value.TryGetBalance(asset, out var available, _vendor.ConnectionCancellation))
 			{
 				// Unknown direction or missing balance yields null, which callers treat as "leave
 				// the fields unchanged".

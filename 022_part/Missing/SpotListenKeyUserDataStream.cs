@@ -9,13 +9,13 @@ using StreamConnectionManager.Models;
 /// The listen-key account stream processor (the minimal spot builder's): ListenKeyUserDataStream with what it leaves
 /// to its subclass, opening the listen key (kept in the context's cache) and giving the trading stream config.
 /// </summary>
-internal class 낗냋 : ListenKeyUserDataStream
+internal class SpotListenKeyUserDataStream : ListenKeyUserDataStream
 {
     private readonly IBinanceTradingClient client;
     private readonly 낙.VendorContext context;
     private readonly StreamConnectionManagerConfig config;
 
-    public 낗냋(IBinanceTradingClient client, 낙.VendorContext context, StreamConnectionManagerConfig config)
+    public SpotListenKeyUserDataStream(IBinanceTradingClient client, 낙.VendorContext context, StreamConnectionManagerConfig config)
         : base(client, context, config)
     {
         this.client = client;

@@ -8,7 +8,7 @@ using 낗;
 /// Loads items one symbol at a time through a period-based loader, reporting progress and partial
 /// results after each symbol.
 /// </summary>
-internal class 낙넂<T>(
+internal class SymbolHistoryLoader<T>(
     VendorContext context,
     낙냫<T> loader,
     int limit) : 낙냏<T>
