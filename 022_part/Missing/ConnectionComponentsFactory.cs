@@ -10,7 +10,7 @@ using TradingPlatform.BusinessLayer;
 /// </summary>
 internal static class ConnectionComponentsFactory
 {
-    public static 낙냉 Create(ConnectionParameters parameters)
+    public static BinanceVendorServices Create(ConnectionParameters parameters)
     {
         // The connection id is the connection's own id; the builders are picked by the name of the listed connection
         // it was made from.

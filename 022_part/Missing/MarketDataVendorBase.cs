@@ -26,7 +26,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
     /// <summary>The exchange gives at most this many candles a request.</summary>
     private const int CandlesPerRequest = 1000;
 
-    private readonly ConcurrentDictionary<string, 낙냷> orderBooks = new();
+    private readonly ConcurrentDictionary<string, BinanceOrderBookProvider> orderBooks = new();
 
     protected MarketDataVendorBase(StreamConnectionManagerConfig config)
         : base(config)
@@ -41,7 +41,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
     public Func<BinanceSymbol, bool> SymbolFiltrationPredicate { get; set; }
 
     /// <summary>Makes the order book keeper of a symbol subscribed for level2.</summary>
-    public Func<낙냷> OrderBookProcessorFactory { get; set; }
+    public Func<BinanceOrderBookProvider> OrderBookProcessorFactory { get; set; }
 
     public override ConnectionResult Connect(ConnectRequestParameters parameters)
     {

@@ -117,7 +117,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         this.낒냺냁 = new BinanceOrderFactory(this.낒냺냻)
         {
             AccountWorker = new global::BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker(),
-            CloseOrderWorker = new 낙냢(this.낒냺냻),
+            CloseOrderWorker = new BinanceCloseOrderWorker(this.낒냺냻),
         };
 
         return this;
@@ -158,7 +158,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     }
 
     /// <summary>
-    /// The futures trading vendor (BinanceOrderVendor, 낗냼), only for the trading connection type (as COIN-M): positions,
+    /// The futures trading vendor (BinanceOrderVendor, BinanceOrderVendor), only for the trading connection type (as COIN-M): positions,
     /// leverage, the futures account, orders, on the account's listen-key stream (the base step 낷). The account's
     /// trade and order history pager (__.8.cs) stands on a base absent from the sources and is not in the build: no
     /// history loading strategies. The balance calculators (as COIN-M's factory gives them) are the futures balance
@@ -169,7 +169,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         if (this.낒냺낵.ConnectionType != a.co.냡())
             return this;
 
-        this.낒냺낫 = new 낗냼(this.낒냺낾)
+        this.낒냺낫 = new BinanceOrderVendor(this.낒냺낾)
         {
             ApiClient = this.낒냺냝,
             Context = this.낒냺냻,

@@ -52,5 +52,5 @@ internal interface VendorBuilder
     /// <summary>The trading sub-vendor.</summary>
     VendorBuilder 냭();
 
-    낙냉 너();
+    BinanceVendorServices 너();
 }

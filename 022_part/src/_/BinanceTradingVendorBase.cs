@@ -55,10 +55,10 @@ namespace 낗
 		{
 			CancellationToken cancellationToken = parameters.CancellationToken;
 			IProgress<string> connectingProgress = parameters.ConnectingProgress;
-			낗냡 streamProcessor;
+			UserDataStreamBase streamProcessor;
 			// Only this stream processor type gets subscribe/unsubscribe callbacks wired to this
 			// class.
-			if ((streamProcessor = (this.AccountStreamProcessor as 낗냡)) != null)
+			if ((streamProcessor = (this.AccountStreamProcessor as UserDataStreamBase)) != null)
 			{
 				streamProcessor.SubscribeStreamsAction = new Action<StreamMetadata[], Action>(this.낿);
 				streamProcessor.UnsubscribeStreamsAction = new Action<StreamMetadata[], Action>(this.낒);

@@ -26,18 +26,18 @@ namespace 낙
         private int ordersHistoryPerRequestLimit;
         private TimeSpan historyLoadingPeriod;
         private string brokerId;
-        private readonly 낙넇 level1UpdateFrequency;
+        private readonly Level1UpdateFrequency level1UpdateFrequency;
         private readonly TimeSpan level1UpdatePeriod;
         private readonly string accountCustomName;
         private readonly bool allowLoadUserTradesHistory;
         private readonly bool allowLoadUserOrdersHistory;
         private readonly bool isTestnet;
-        private readonly 낙냔 slTpTriggerPrice;
+        private readonly PnlCalculationPrice slTpTriggerPrice;
         private readonly 낙냾 openInterestMode;
         private readonly TimeSpan openInterestUpdatePeriod;
         private readonly bool calculatePnlLocally;
-        private readonly 낙냔 pnlCalculationPrice;
-        private readonly 낙넃 pnlCalculationFormula;
+        private readonly PnlCalculationPrice pnlCalculationPrice;
+        private readonly PnlCalculationFormula pnlCalculationFormula;
         private readonly 낙냦 realtimeTradesSource;
         private readonly bool loadFundingRatesEnabled;
         private readonly TimeSpan checkOrdersInterval;
@@ -58,18 +58,18 @@ namespace 낙
         public int OrdersHistoryPerRequestLimit { get => ordersHistoryPerRequestLimit; set => ordersHistoryPerRequestLimit = value; }
         public TimeSpan HistoryLoadingPeriod { get => historyLoadingPeriod; set => historyLoadingPeriod = value; }
         public string BrokerId { get => brokerId; set => brokerId = value; }
-        public 낙넇 Level1UpdateFrequency { get => level1UpdateFrequency; init => level1UpdateFrequency = value; }
+        public Level1UpdateFrequency Level1UpdateFrequency { get => level1UpdateFrequency; init => level1UpdateFrequency = value; }
         public TimeSpan Level1UpdatePeriod { get => level1UpdatePeriod; init => level1UpdatePeriod = value; }
         public string AccountCustomName { get => accountCustomName; init => accountCustomName = value; }
         public bool AllowLoadUserTradesHistory { get => allowLoadUserTradesHistory; init => allowLoadUserTradesHistory = value; }
         public bool AllowLoadUserOrdersHistory { get => allowLoadUserOrdersHistory; init => allowLoadUserOrdersHistory = value; }
         public bool IsTestnet { get => isTestnet; init => isTestnet = value; }
-        public 낙냔 SlTpTriggerPrice { get => slTpTriggerPrice; init => slTpTriggerPrice = value; }
+        public PnlCalculationPrice SlTpTriggerPrice { get => slTpTriggerPrice; init => slTpTriggerPrice = value; }
         public 낙냾 OpenInterestMode { get => openInterestMode; init => openInterestMode = value; }
         public TimeSpan OpenInterestUpdatePeriod { get => openInterestUpdatePeriod; init => openInterestUpdatePeriod = value; }
         public bool CalculatePnlLocally { get => calculatePnlLocally; init => calculatePnlLocally = value; }
-        public 낙냔 PnlCalculationPrice { get => pnlCalculationPrice; init => pnlCalculationPrice = value; }
-        public 낙넃 PnlCalculationFormula { get => pnlCalculationFormula; init => pnlCalculationFormula = value; }
+        public PnlCalculationPrice PnlCalculationPrice { get => pnlCalculationPrice; init => pnlCalculationPrice = value; }
+        public PnlCalculationFormula PnlCalculationFormula { get => pnlCalculationFormula; init => pnlCalculationFormula = value; }
         public 낙냦 RealtimeTradesSource { get => realtimeTradesSource; init => realtimeTradesSource = value; }
         public bool LoadFundingRatesEnabled { get => loadFundingRatesEnabled; init => loadFundingRatesEnabled = value; }
         public TimeSpan CheckOrdersInterval { get => checkOrdersInterval; init => checkOrdersInterval = value; }

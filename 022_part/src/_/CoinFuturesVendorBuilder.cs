@@ -171,9 +171,9 @@ namespace 낗
             this.낒냺냁 = new CoinFuturesOrderFactory(this.낒냺냻)
             {
                 AccountWorker = this.낒냺낵.IsPortfolioMargin ?
-                    (IBinanceFactoryWorker<낙.VendorContext, MessageAccount>)new 낗냣() :
-                    new 낗너(),
-                CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new 낗냭(this.낒냺냻) : new 낙냢(this.낒냺냻),
+                    (IBinanceFactoryWorker<낙.VendorContext, MessageAccount>)new PortfolioMarginAccountCreator() :
+                    new BinanceFactoryAccountWorker(),
+                CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new BinanceClosePositionOrderWorker(this.낒냺냻) : new BinanceCloseOrderWorker(this.낒냺냻),
             };
 
             return this;
@@ -223,9 +223,9 @@ namespace 낗
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {
                 if (!this.낒냺낵.IsPortfolioMargin)
-                    return new 낗넎(this.낒냺냻);
+                    return new UmCurrentBalanceCalculator(this.낒냺냻);
                 else
-                    return new 낗냤(this.낒냺냻, this.낒냺냜.EventsRoute);
+                    return new CmCurrentBalanceCalculator(this.낒냺냻, this.낒냺냜.EventsRoute);
             }
 
             // Account history is never requested from more than 180 days before now. For example,
@@ -274,13 +274,13 @@ namespace 낗
                 return task;
             };
 
-            this.낒냺낫 = new 낗냼(this.낒냺낾)
+            this.낒냺낫 = new BinanceOrderVendor(this.낒냺낾)
             {
                 ApiClient = this.낒냺냝,
                 Context = this.낒냺냻,
                 Factory = this.낒냺냁,
                 SymbolVendor = this.낒냺낔,
-                AccountCalculator = new 낗낙(this.낒냺냻),
+                AccountCalculator = new CoinMarginedMarginCalculator(this.낒냺냻),
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
                 AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.SymbolHistoryLoader<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
                 AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.SymbolHistoryLoader<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,

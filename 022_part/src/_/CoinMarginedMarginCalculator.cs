@@ -7,7 +7,7 @@ namespace 낙;
 /// <summary>
 /// Вычисляет неиспользуемую маржу для инструмента COIN-маржинируемого фьючерса.
 /// </summary>
-internal class CoinMarginedMarginCalculator : 낙낞
+internal class CoinMarginedMarginCalculator : IBinanceCalculationService
 {
 	private readonly VendorContext _context;
 
@@ -38,7 +38,7 @@ internal class CoinMarginedMarginCalculator : 낙낞
 	/// <summary>
 	/// Вычисляет неиспользуемую маржу для COIN-маржинируемого фьючерса.
 	/// </summary>
-	public double Calculate(낙낮 context)
+	public double Calculate(OrderMarginRequest context)
 	{
 		BinanceSymbol symbol;
 		// An unknown symbol yields NaN instead of throwing.

@@ -120,7 +120,7 @@ namespace 낗
 
             // Top-of-book quotes are polled only in this mode. Level1 subscriptions then add no
             // stream, as seen in SubscribeSymbol.
-            if (this.Context.Settings.Level1UpdateFrequency == 낙.낙넇.낒냰냪)
+            if (this.Context.Settings.Level1UpdateFrequency == 낙.Level1UpdateFrequency.낒냰냪)
             {
                 this.ActionRepeater.BeginRepeat(this.UpdateLevel1Quotes, this.Context.Settings.Level1UpdatePeriod);
             }
@@ -188,9 +188,9 @@ namespace 낗
             {
                 case SubscribeQuoteType.Level1:
                 {
-                    if (this.Context.Settings.Level1UpdateFrequency != 낙.낙넇.낒냰냪)
+                    if (this.Context.Settings.Level1UpdateFrequency != 낙.Level1UpdateFrequency.낒냰냪)
                     {
-                        dataTypes.Add(this.Context.Settings.Level1UpdateFrequency == 낙.낙넇.낒낓 ? 낙.낭낭낁.낭낆낋 : 낙.낭낭낁.낭낄낌);
+                        dataTypes.Add(this.Context.Settings.Level1UpdateFrequency == 낙.Level1UpdateFrequency.낒낓 ? 낙.낭낭낁.낭낆낋 : 낙.낭낭낁.낭낄낌);
                     }
 
                     break;
@@ -290,9 +290,9 @@ namespace 낗
             {
                 case SubscribeQuoteType.Level1:
                 {
-                    if (this.Context.Settings.Level1UpdateFrequency != 낙.낙넇.낒냰냪)
+                    if (this.Context.Settings.Level1UpdateFrequency != 낙.Level1UpdateFrequency.낒냰냪)
                     {
-                        dataTypes.Add(this.Context.Settings.Level1UpdateFrequency == 낙.낙넇.낒낓 ? 낙.낭낭낁.낭낆낋 : 낙.낭낭낁.낭낄낌);
+                        dataTypes.Add(this.Context.Settings.Level1UpdateFrequency == 낙.Level1UpdateFrequency.낒낓 ? 낙.낭낭낁.낭낆낋 : 낙.낭낭낁.낭낄낌);
                     }
 
                     break;

@@ -8,7 +8,7 @@ namespace 낗
     internal class FuturesOrderBookProvider(
         IBinanceMarketDataClient binanceClient,
         낙.VendorContext vendorContext,
-        낙.VendorFactory binanceSpotMarketDataClient) : 낙냷(binanceClient, vendorContext, binanceSpotMarketDataClient)
+        낙.VendorFactory binanceSpotMarketDataClient) : BinanceOrderBookProvider(binanceClient, vendorContext, binanceSpotMarketDataClient)
     {
 
         /// <summary>

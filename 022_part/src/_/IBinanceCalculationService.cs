@@ -28,7 +28,7 @@ namespace 낙
 
 		double Calculate(double firstValue, double secondValue, double thirdValue, int precision);
 
-		double Calculate(낙낮 data);
+		double Calculate(OrderMarginRequest data);
 	}
 
 	interface IBinanceStreamConnection
@@ -106,7 +106,7 @@ namespace 낙
 
 		IBinanceRequestBuilder WithPart15();
 
-		낙냉 Build();
+		BinanceVendorServices Build();
 	}
 
 	enum ConnectionState : int

@@ -115,8 +115,8 @@ namespace 낗
         {
             this.낒냺냁 = new MarginMessageFactory(this.낒냺냻)
             {
-                AccountWorker = new 낗난(),
-                CloseOrderWorker = new 낙냢(this.낒냺냻),
+                AccountWorker = new MarginAccountMessageFactory(),
+                CloseOrderWorker = new BinanceCloseOrderWorker(this.낒냺냻),
             };
 
             return this;
@@ -127,7 +127,7 @@ namespace 낗
             if (this.낒냺낵.IsPortfolioMargin)
                 this.낒냺냱 = new SpotListenKeyUserDataStream((IBinanceTradingClient)this.낒냺냝, this.낒냺냻, this.낒냺낾);
             else
-                this.낒냺냱 = new 낗낟(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺낾);
+                this.낒냺냱 = new MarginUserDataStream(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺낾);
 
             return this;
         }
@@ -145,7 +145,7 @@ namespace 낗
 
         public override 낙.VendorBuilder 낤()
         {
-            var symbolVendor = new 낗냘(this.낒냺낶)
+            var symbolVendor = new MarginMarketDataVendor(this.낒냺낶)
             {
                 ApiClient = this.낒냺냐,
                 Context = this.낒냺냻,
@@ -217,7 +217,7 @@ namespace 낗
                 return task;
             };
 
-            this.낒냺낫 = new 낗날(this.낒냺낾)
+            this.낒냺낫 = new BinanceMarginVendor(this.낒냺낾)
             {
                 ApiClient = this.낒냺냝,
                 Context = this.낒냺냻,

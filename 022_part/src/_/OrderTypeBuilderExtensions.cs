@@ -2,7 +2,7 @@ namespace 낙;
 
 internal static class OrderTypeBuilderExtensions
 {
-	public static 낙냉 BuildAll(this VendorBuilder builder)
+	public static BinanceVendorServices BuildAll(this VendorBuilder builder)
 	{
 		// The order of these calls is the order in which the builder registers its parts.
 		return builder.낿().낒().낭().넌()

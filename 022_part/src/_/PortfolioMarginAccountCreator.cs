@@ -10,7 +10,7 @@ namespace 낗
     /// Builds the portfolio-margin account record: fixed account-level items, then a group of
     /// wallet and margin items for each asset.
     /// </summary>
-    class PortfolioMarginAccountCreator : 낙냙
+    class PortfolioMarginAccountCreator : BinanceFactoryAccountWorker
     {
         /// <summary>
         /// The name used when the user has set no custom account name.

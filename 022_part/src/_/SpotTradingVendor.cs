@@ -32,7 +32,7 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
 
     private readonly Dictionary<string, MessageCryptoAssetBalances> lastBalances = new Dictionary<string, MessageCryptoAssetBalances>();
 
-    public 낙냑? SymbolComparer { get; init; }
+    public SymbolPriorityComparer? SymbolComparer { get; init; }
 
     static SpotTradingVendor()
     {

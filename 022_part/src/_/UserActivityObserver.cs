@@ -16,7 +16,7 @@ namespace 낙
 
 		private readonly string _filePath;
 
-		private readonly IDictionary<string, 낙냰> _tradeInfoBySymbol;
+		private readonly IDictionary<string, BinanceLastTradeInfo> _tradeInfoBySymbol;
 
 		private readonly object _sync;
 
@@ -39,24 +39,24 @@ namespace 낙
 		public UserActivityObserver(string name)
 		{
 			_filePath = a.co.낒냷() + name + a.co.낒냌();
-			_tradeInfoBySymbol = new Dictionary<string, 낙냰>();
+			_tradeInfoBySymbol = new Dictionary<string, BinanceLastTradeInfo>();
 			_sync = new object();
 		}
 
 		public void 낿(string symbol, DateTime lastTradeDate)
 		{
-			낿(new 낙냰
+			낿(new BinanceLastTradeInfo
 			{
 				Symbol = symbol,
 				LastTradeDate = lastTradeDate
 			});
 		}
 
-		public void 낿(낙냰 info)
+		public void 낿(BinanceLastTradeInfo info)
 		{
 			lock (_sync)
 			{
-				낙냰 value;
+				BinanceLastTradeInfo value;
 				// An older record never replaces a newer one for the same symbol; equal times do
 				// replace it.
 				if (_tradeInfoBySymbol.TryGetValue(info.Symbol, out value) && value.LastTradeDate > info.LastTradeDate)
@@ -79,7 +79,7 @@ namespace 낙
 			{
 				return;
 			}
-			낙넆 obj = JsonConvert.DeserializeObject<낙넆>(File.ReadAllText(_filePath));
+			BinanceLastTradeInfoCollection obj = JsonConvert.DeserializeObject<BinanceLastTradeInfoCollection>(File.ReadAllText(_filePath));
 			if (obj == null)
 			{
 				return;
@@ -88,7 +88,7 @@ namespace 낙
 			{
 				lock (_sync)
 				{
-					foreach (낙냰 info in obj.LastTradeInfo)
+					foreach (BinanceLastTradeInfo info in obj.LastTradeInfo)
 					{
 						// Loaded records overwrite entries by symbol regardless of date, and
 						// Changed is not raised.
@@ -104,13 +104,13 @@ namespace 낙
 			{
 				return;
 			}
-			낙냰[] infos;
+			BinanceLastTradeInfo[] infos;
 			lock (_sync)
 			{
 				// The snapshot is taken under the lock so file writing happens without holding it.
 				infos = _tradeInfoBySymbol.Values.ToArray();
 			}
-			낙넆 data = new 낙넆
+			BinanceLastTradeInfoCollection data = new BinanceLastTradeInfoCollection
 			{
 				LastTradeInfo = infos
 			};

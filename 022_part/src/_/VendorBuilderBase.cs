@@ -21,7 +21,7 @@ namespace 낗
         private protected BinanceAPI.Clients.Business.BinanceApiLimiter 낒냺낻;
         private protected BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient 낒냺냐;
         private protected BinanceAPI.Clients.Abstractions.IBinanceTradingClient 낒냺냝;
-        private protected 낙냳 낒냺냜;
+        private protected BinanceVendorSettings 낒냺냜;
         private protected VendorContext 낒냺냻;
         private protected VendorFactory 낒냺냁;
         private protected 낙냅 낒냺냱;
@@ -136,18 +136,18 @@ namespace 낗
         /// </summary>
         public virtual VendorBuilder 낒()
         {
-            낒냺냜 = new 낙냳
+            낒냺냜 = new BinanceVendorSettings
             {
                 IsTestnet = 낒냺낵.IsTestnet,
-                Level1UpdateFrequency = GetSettingValue<낙넇>(a.co.냐(), 낙넇.낒냰넏),
+                Level1UpdateFrequency = GetSettingValue<Level1UpdateFrequency>(a.co.냐(), Level1UpdateFrequency.낒냰넏),
                 Level1UpdatePeriod = TimeSpan.FromSeconds(GetSettingValue<int>(a.co.냃(), 3)),
                 AccountCustomName = GetSettingValue<string>(a.co.넌냺(), string.Empty),
                 AllowLoadUserTradesHistory = GetSettingValue<bool>(a.co.낵(), true),
                 AllowLoadUserOrdersHistory = GetSettingValue<bool>(a.co.낡(), true),
-                SlTpTriggerPrice = GetSettingValue<낙냔>(a.co.넇(), 낙냔.낒냰낾),
+                SlTpTriggerPrice = GetSettingValue<PnlCalculationPrice>(a.co.넇(), PnlCalculationPrice.낒냰낾),
                 CalculatePnlLocally = GetSettingValue<bool>(a.co.냳(), true),
-                PnlCalculationPrice = (낙냔)GetSettingValue<int>(a.co.냍(), 1),
-                PnlCalculationFormula = (낙넃)GetSettingValue<int>(a.co.냰(), 0),
+                PnlCalculationPrice = (PnlCalculationPrice)GetSettingValue<int>(a.co.냍(), 1),
+                PnlCalculationFormula = (PnlCalculationFormula)GetSettingValue<int>(a.co.냰(), 0),
                 OpenInterestMode = (낙냾)GetSettingValue<int>(a.co.낖(), 0),
                 OpenInterestUpdatePeriod = TimeSpan.FromMilliseconds(GetSettingValue<int>(a.co.냔(), 0)),
                 RealtimeTradesSource = (낙냦)GetSettingValue<int>(a.co.냜(), 0),
@@ -251,9 +251,9 @@ namespace 낗
         /// <summary>
         /// Snapshot of the current fields. Anything not yet built appears as null.
         /// </summary>
-        public 낙냉 너()
+        public BinanceVendorServices 너()
         {
-            return new 낙냉
+            return new BinanceVendorServices
             {
                 ConnectionSettings = 낒냺낵,
                 MarketDataApiLimiter = 낒냺낓,
@@ -309,12 +309,12 @@ namespace 낗
             return false;
         }
 
-        private protected 낙냷 난()
+        private protected BinanceOrderBookProvider 난()
         {
-            return new 낙냷(낒냺냐, 낒냺냻, 낒냺냁);
+            return new BinanceOrderBookProvider(낒냺냐, 낒냺냻, 낒냺냁);
         }
 
-        private protected 낙냷 냣()
+        private protected BinanceOrderBookProvider 냣()
         {
             return new FuturesOrderBookProvider(낒냺냐, 낒냺냻, 낒냺냁);
         }

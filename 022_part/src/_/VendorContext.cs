@@ -31,8 +31,8 @@ namespace 낙
             init => connectionSettings = value;
         }
 
-        private readonly 낙냳 settings;
-        public 낙냳 Settings
+        private readonly BinanceVendorSettings settings;
+        public BinanceVendorSettings Settings
         {
             get => settings;
             init => settings = value;

@@ -67,7 +67,7 @@ namespace BinanceVendor.Business
 
             // The tracker exists only for this update frequency; otherwise the null tracker turns
             // quote emission into no-ops.
-            if (this.context.Settings.Level1UpdateFrequency == 낙넇.낒냰냪)
+            if (this.context.Settings.Level1UpdateFrequency == Level1UpdateFrequency.낒냰냪)
             {
                 topOfBookTracker = new BinanceTopOfBookTracker();
             }

@@ -7,7 +7,7 @@ namespace BinanceVendor.BalanceCalculators.UmDelivery;
 /// <summary>
 /// Вычисляет незадействованную маржу для инструментов USD-маржинируемых фьючерсов.
 /// </summary>
-internal class DeliveryMarginCalculator : 낙낞
+internal class DeliveryMarginCalculator : IBinanceCalculationService
 {
 	/// <summary>
 	/// Расчитывает PnL для инструмента.
@@ -33,7 +33,7 @@ internal class DeliveryMarginCalculator : 낙낞
 	/// Рассчитывает неиспользованную маржу для USD-маржинируемых фьючерсов.
 	/// </summary>
 	/// <param name="context">Контекст для выбранного инструмента.</param>
-	public double Calculate(낙낮 context)
+	public double Calculate(OrderMarginRequest context)
 	{
 		// https://academy.binance.com/en/articles/what-is-an-initial-margin-requirement-and-how-is-it-calculated
 		// https://academy.binance.com/en/articles/what-is-an-unrealized-profit-and-loss-and-how-is-it-calculated

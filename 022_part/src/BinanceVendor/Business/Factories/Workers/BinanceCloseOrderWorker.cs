@@ -30,7 +30,7 @@ namespace BinanceVendor.Business.Factories.Workers
             ClosePosition = true,
             PositionSide = vendor.Cache.NettingType == (NettingType)3 ? a.co.낭낽() : parameters.Side == Side.Buy ? a.co.낭낦() : a.co.낭낸(),
             OrderType = parameters.OrderType,
-            WorkingType = vendor.Settings.SlTpTriggerPrice == 낙냔.낒냰낾 ? a.co.넍() : a.co.낒냩(),
+            WorkingType = vendor.Settings.SlTpTriggerPrice == PnlCalculationPrice.낒냰낾 ? a.co.넍() : a.co.낒냩(),
             StopPrice = parameters.Price,
             NewClientOrderId = 낙냨.Current.낿(vendor.VendorName, string.Empty)
         };

@@ -13,7 +13,7 @@ namespace BinanceVendor.Business.Factories.Workers
     /// <summary>
     /// Marks futures accounts with two extra info items and gives them a default account name.
     /// </summary>
-    internal class BinanceFuturesPositionMessageWorker : 낙냙
+    internal class BinanceFuturesPositionMessageWorker : BinanceFactoryAccountWorker
     {
         private protected override string DefaultAccountName => a.co.냶넏();
 

@@ -1,7 +1,7 @@
 namespace 낙;
 
 /// <summary>The price a trigger or PnL is computed from; the values are the ones the settings store (1, 2).</summary>
-internal enum 낙냔
+internal enum PnlCalculationPrice
 {
     낒냰낾 = 2,
 

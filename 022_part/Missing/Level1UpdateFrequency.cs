@@ -1,7 +1,7 @@
 namespace 낙;
 
 /// <summary>How level1 quotes are updated; the values are the ones the connection settings store (0, 1, 2).</summary>
-internal enum 낙넇
+internal enum Level1UpdateFrequency
 {
     낒냰넏 = 0,
     낒낓 = 1,

@@ -1,7 +1,7 @@
 namespace 낙;
 
 /// <summary>PnL formula; the settings store 0 or 1 and the code casts them.</summary>
-internal enum 낙넃
+internal enum PnlCalculationFormula
 {
     /// <summary>022 futures: the PnL percentage over the position's margin (0, the setting's default, is the price change).</summary>
     ROI = 1,
