@@ -1,7 +1,7 @@
 // The few names the part's derivative order models and spot order update name and the part does not hold, written
 // from their callers: the number and time conversions, the stream update base.
-// The spot balance entry's type (낰냓.Type) is the part's HuobiBalanceType under its hidden name.
-global using 낰낞 = HuobiGlobalFullVendor.API.HuobiBalanceType;
+// The spot balance entry's type (HuobiSpotBalance.Type) is the part's HuobiBalanceType.
+global using HuobiBalanceType = HuobiGlobalFullVendor.API.HuobiBalanceType;
 // The contract models' base (HuobiGlobalSymbol) is the part's REST symbol HuobiSymbol, which has their members; the
 // linear swap's base (HuobiContractSymbol) is the part's contract model HuobiGlobalDirectionSymbol; the leverage
 // selector's linear swap (HuobiSwapUsdtSymbol) is the part's linear swap model.

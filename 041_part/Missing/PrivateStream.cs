@@ -3,7 +3,7 @@
 // "auth" request (the part's signer over the sign-in method, host, path and the sorted parameters; the names and values
 // the part's client takes from its hidden Literals table come from the same accessors here; the request is the part's
 // HuobiAuthRequest), then subscriptions to the part's
-// topics (낰냈: "orders#*" for the order events, fills and cancellations, "accounts.update#2" for the balances);
+// topics (HuobiSpotTopics: "orders#*" for the order events, fills and cancellations, "accounts.update#2" for the balances);
 // {"action":"ping"} is answered "pong";
 // pushes carry the topic in "ch" and the event in "data".
 using System.Collections.Concurrent;

@@ -26,7 +26,7 @@ namespace a
         internal static string 냉() => "{냉}";
         // the incremental depth message's snapshot event (FillMessage.IsSnapshot)
         internal static string 넌냂() => "{넌냂}";
-        // the order form's quantity setting the spot balance calculator (낰.낰냰) names its dimension on
+        // the order form's quantity setting the spot balance calculator (낰.HuobiSpotBalanceCalculator) names its dimension on
         internal static string 낒냶() => "{낒냶}";
         // the channel actions the left-out subscription request and channel action name (subscribe, unsubscribe)
         internal static string 낒냴() => "{낒냴}";

@@ -55,7 +55,7 @@ namespace HuobiGlobalFullVendor
                 // The account's order events (fills and the exchange's cancels reach the core) and its balance updates.
                 privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWss, Connection.Endpoint.ApiKey, Connection.Endpoint.SecretKey);
                 privateStream.Data += OnPrivateData;
-                privateStream.Connect(parameters.CancellationToken, 낰.낰냈.낻넁, 낰.낰냈.낻냧);
+                privateStream.Connect(parameters.CancellationToken, 낰.HuobiSpotTopics.낻넁, 낰.HuobiSpotTopics.낻냧);
                 return result;
             }
             catch (Exception ex)
@@ -79,7 +79,7 @@ namespace HuobiGlobalFullVendor
         /// </summary>
         private void OnPrivateData(string channel, JToken data)
         {
-            if (channel == 낰.낰냈.낻냧 && data != null)
+            if (channel == 낰.HuobiSpotTopics.낻냧 && data != null)
             {
                 // An account update (the part's HuobiBalanceUpdate): a currency's balance and available amount after
                 // a change; the part's spot vendor takes those of its own account only.
@@ -150,8 +150,8 @@ namespace HuobiGlobalFullVendor
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
         {
             var balances = new Dictionary<string, MessageCryptoAssetBalances>();
-            var account = trading.SendSigned(HttpMethod.Get, $"v1/account/accounts/{AccountId}/balance", null, null, token)["data"]?.ToObject<낣.낣낦>();
-            foreach (var item in account?.List ?? Array.Empty<낰.낰냓>())
+            var account = trading.SendSigned(HttpMethod.Get, $"v1/account/accounts/{AccountId}/balance", null, null, token)["data"]?.ToObject<낣.HuobiSpotAccountBalances>();
+            foreach (var item in account?.List ?? Array.Empty<낰.HuobiSpotBalance>())
             {
                 var asset = item.Currency.ToUpperInvariant();
                 if (!balances.TryGetValue(asset, out var balance))
@@ -301,7 +301,7 @@ namespace HuobiGlobalFullVendor
         }
 
         /// <summary>Every spot symbol and account gets the part's spot balance calculator (as its spot vendor hands it).</summary>
-        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 낰.낰냰();
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 낰.HuobiSpotBalanceCalculator();
 
         /// <summary>An open order of the exchange ("buy-limit", "submitted"...), read into the part's HuobiOrder, as the core's order.</summary>
         private MessageOpenOrder CreateOrder(HuobiOrder item) => CreateOrder(new MessageOpenOrder(item.SymbolId), item);

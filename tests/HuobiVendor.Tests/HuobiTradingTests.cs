@@ -242,7 +242,7 @@ public sealed partial class HuobiVendorTests
 
 public sealed partial class HuobiVendorTests
 {
-    // Job: the spot order entry's balance calculator (the part's 낰냰, the listed order type's factory: the vendor): a
+    // Job: the spot order entry's balance calculator (the part's HuobiSpotBalanceCalculator, the listed order type's factory: the vendor): a
     // buy spends the quote balance; 50 % of 1000 USDT at 100 buys 5 BTC, a total of 500 USDT.
     [Fact]
     public void SpotBalanceCalculator_BuysTheBalanceShareOfTheQuoteCurrency()
@@ -259,7 +259,7 @@ public sealed partial class HuobiVendorTests
             Assert.True(WaitFor(() => account.TryGetAssetBalances("USDT", out var usdt) && usdt.AvailableBalance == 1000));
             var limit = symbol.GetAlowedOrderTypes(OrderTypeUsage.Order).Single(t => t.Behavior == OrderTypeBehavior.Limit);
             using var calculator = limit.BalanceCalculatorFactory.Invoke(symbol, account);
-            Assert.Equal("낰냰", calculator?.GetType().Name);
+            Assert.Equal("HuobiSpotBalanceCalculator", calculator?.GetType().Name);
 
             var form = new SettingItem[] { new SettingItemDouble("Quantity"), new SettingItemDouble("Total"), new SettingItemDouble("Balance percent") };
             var order = new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = limit.Id, Price = 100, Quantity = 0.1 };

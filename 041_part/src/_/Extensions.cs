@@ -289,7 +289,7 @@ namespace 낰
         /// Matches on t.Type against constant strings. Any value not listed, null included, gives
         /// Unknown instead of throwing.
         /// </summary>
-        internal static HoubiGlobalSpotAccountType ToAccountType(this 낰낱 t) => t.Type switch
+        internal static HoubiGlobalSpotAccountType ToAccountType(this HuobiSpotAccount t) => t.Type switch
         {
             Vendor.Config업체.넏 => HoubiGlobalSpotAccountType.Spot,
             Vendor.Config업체.냧 => HoubiGlobalSpotAccountType.Margin,

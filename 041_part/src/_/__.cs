@@ -41,11 +41,11 @@ namespace 낣 {
         protected readonly IDictionary<string, 낰.낰넆<T0>> _subscriptionsByStream;
         protected readonly IDictionary<T0, 낰.낰넆<T0>> _subscriptionsBySymbol;
 
-        protected 낰.낰낳? _marketDataListener;
+        protected 낰.HuobiStreamListener? _marketDataListener;
         protected IStreamConnectionManager? _marketDataManager;
         private bool _isDisconnected;
 
-        protected 낰.낰낳? _tradingListener;
+        protected 낰.HuobiStreamListener? _tradingListener;
         protected IStreamConnectionManager? _tradingManager;
 
         private string? _lastErrorMessage;
@@ -126,7 +126,7 @@ namespace 낣 {
 
             // The listener name is the connection name joined with " : marketData". It is
             // unregistered from the factory in Disconnect by the same instance.
-            _marketDataListener = new 낰.낰낳($"{_settings.ConnectionName}{" : "}{("marketData")}", _settings.MarketDataWss.AbsoluteUri);
+            _marketDataListener = new 낰.HuobiStreamListener($"{_settings.ConnectionName}{" : "}{("marketData")}", _settings.MarketDataWss.AbsoluteUri);
             _marketDataListener.OnMessage += OnMarketDataMessage;
 
             // Market-data streams may always reconnect. Trading streams are set not to reconnect.
@@ -149,7 +149,7 @@ namespace 낣 {
             {
                 // The trading listener name carries the API key, so each key gets its own
                 // registered listener.
-                _tradingListener = new 낰.낰낳($"{_settings.ConnectionName}{" : "}{("trading #")}{_settings.ApiKey}", _settings.TradingWss.AbsoluteUri);
+                _tradingListener = new 낰.HuobiStreamListener($"{_settings.ConnectionName}{" : "}{("trading #")}{_settings.ApiKey}", _settings.TradingWss.AbsoluteUri);
                 _tradingListener.OnMessage += OnTradingMessage;
 
                 _tradingManager = StreamConnectionManagerFactory.RegisterListener(_tradingListener, new StreamConnectionManagerConfig() {

@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer;
 /// This calculator works out order totals and quantities in contract units, and buying power as the
 /// available balance times the contract's leverage.
 /// </summary>
-internal class 낣냀 : 낰냰
+internal class 낣냀 : HuobiSpotBalanceCalculator
 {
     protected readonly 낰냨 냝냪;
     protected readonly 낣납 냝냟;

@@ -233,5 +233,5 @@ internal class 낰냦 : 낣낔<낣냿>
     /// symbol or account it is.
     /// </summary>
     internal override IBalanceCalculator 낿(Symbol symbol, Account account)
-        => new 낰냰();
+        => new HuobiSpotBalanceCalculator();
 }

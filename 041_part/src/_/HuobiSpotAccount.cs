@@ -5,7 +5,7 @@ using Newtonsoft.Json;
 
 namespace 낰;
 
-class 낰낱
+class HuobiSpotAccount
 {
     #region Properties & indexers
 

@@ -7,7 +7,7 @@ namespace 낰;
 /// Sizes an order's quantity and total from the account's available balance in BalanceAsset, and
 /// keeps the balance link and percent slider in step with it.
 /// </summary>
-internal class 낰냰 : CryptoBalanceCalculator
+internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 {
 	private SettingItemDouble _quantityItem;
 

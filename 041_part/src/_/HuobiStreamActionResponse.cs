@@ -5,7 +5,7 @@ using Newtonsoft.Json;
 
 namespace 낰;
 
-class 낰낪
+class HuobiStreamActionResponse
 {
     #region Properties & indexers
 

@@ -4,7 +4,7 @@ namespace 낰
 	/// Topic names for orders, trigger orders, accounts and positions; the _cross names cover cross
 	/// margin.
 	/// </summary>
-	internal class 낰냺
+	internal class HuobiDerivativeTopics
 	{
 		public const string 낻날 = "orders";
 
@@ -22,7 +22,7 @@ namespace 낰
 
 		public const string 낻낽 = "positions_cross";
 
-		public 낰냺()
+		public HuobiDerivativeTopics()
 		{
 		}
 	}

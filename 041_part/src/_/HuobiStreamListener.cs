@@ -7,7 +7,7 @@ namespace 낰;
 /// Listener on the HuobiGlobalFutureLib stream manager that forwards non-null messages to
 /// MessageReceived.
 /// </summary>
-internal class 낰낳 : IStreamListener
+internal class HuobiStreamListener : IStreamListener
 {
     public string Id => _id;
     public StreamConnectionManagerKey ManagerKey => _managerKey;
@@ -17,7 +17,7 @@ internal class 낰낳 : IStreamListener
     private readonly string _id;
     private readonly StreamConnectionManagerKey _managerKey;
 
-    public 낰낳(string privateKey, string productType)
+    public HuobiStreamListener(string privateKey, string productType)
     {
         _id = privateKey;
         _managerKey = new StreamConnectionManagerKey(productType, StreamConnectionLibrary.HuobiGlobalFutureLib);
@@ -27,7 +27,7 @@ internal class 낰낳 : IStreamListener
     /// The private key serves as both listener id and manager key, so each key gets its own
     /// connection manager.
     /// </summary>
-    public 낰낳(string privateKey)
+    public HuobiStreamListener(string privateKey)
     {
         _id = privateKey;
         _managerKey = new StreamConnectionManagerKey(privateKey, StreamConnectionLibrary.HuobiGlobalFutureLib);

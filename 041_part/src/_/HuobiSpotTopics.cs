@@ -4,7 +4,7 @@ namespace 낰
 	/// <summary>
 	/// 订阅消息主题
 	/// </summary>
-	internal class 낰냈
+	internal class HuobiSpotTopics
 	{
 		/// <summary>
 		/// Subscription topics; "#*" and "#2" are suffixes sent as part of the topic.
@@ -15,7 +15,7 @@ namespace 낰
 
 		public const String 낻냧 = "accounts.update#2";
 
-		public 낰냈()
+		public HuobiSpotTopics()
 		{
 		}
 	}

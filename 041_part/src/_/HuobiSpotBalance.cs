@@ -4,7 +4,7 @@ using Newtonsoft.Json;
 
 namespace 낰;
 
-class 낰냓
+class HuobiSpotBalance
 {
     #region Properties & indexers
 
@@ -12,7 +12,7 @@ class 낰냓
     public string? Currency { get; set; }
 
     [JsonProperty("type")]
-    public 낰낞 Type { get; set; }
+    public HuobiBalanceType Type { get; set; }
 
     /// <summary>
     /// Stored as double, so very large or very precise balances may lose digits.

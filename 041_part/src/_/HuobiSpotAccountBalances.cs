@@ -10,12 +10,12 @@ namespace 낣;
 /// Adds the per-currency entries to the base account fields; List stays null when the response has
 /// no list.
 /// </summary>
-class 낣낦 : 낰.낰낱
+class HuobiSpotAccountBalances : 낰.HuobiSpotAccount
 {
     #region Properties & indexers
 
     [JsonProperty("list")]
-    public 낰.낰냓[]? List { get; set; }
+    public 낰.HuobiSpotBalance[]? List { get; set; }
 
     #endregion
 }
