@@ -166,7 +166,7 @@ namespace HuobiGlobalFullVendor.Protocol.REST
 
 namespace HuobiGlobalFullVendor.Models
 {
-    /// <summary>The REST reply envelope's root and the socket requests' root (Models/Scriptnm_4.cs); nothing reads them through it.</summary>
+    /// <summary>The REST reply envelope's root and the socket requests' root (Models/HuobiModels.cs); nothing reads them through it.</summary>
     internal abstract class HuobiResponseBase
     {
     }
