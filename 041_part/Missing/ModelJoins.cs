@@ -2,6 +2,9 @@
 // from their callers: the number and time conversions, the stream update base.
 // The spot balance entry's type (HuobiSpotBalance.Type) is the part's HuobiBalanceType.
 global using HuobiBalanceType = HuobiGlobalFullVendor.API.HuobiBalanceType;
+// The order book message the handlers pass (its time, asks, bids and whether it is a snapshot; the incremental depth
+// FillMessage tells by its event).
+global using HuobiOrderBook = HuobiGlobalFullVendor.Models.HuobiOrderBook;
 // The contract models' base (HuobiGlobalSymbol) is the part's REST symbol HuobiSymbol, which has their members; the
 // linear swap's base (HuobiContractSymbol) is the part's contract model HuobiGlobalDirectionSymbol; the leverage
 // selector's linear swap (HuobiSwapUsdtSymbol) is the part's linear swap model.
@@ -89,14 +92,6 @@ namespace 낣
     }
 
     internal class 낣넎
-    {
-    }
-
-    /// <summary>
-    /// The order book message the handlers pass (its time, asks, bids and whether it is a snapshot; the incremental
-    /// depth FillMessage tells by its event): the part's HuobiOrderBook under its hidden name.
-    /// </summary>
-    internal class 낣낒 : HuobiGlobalFullVendor.Models.HuobiOrderBook
     {
     }
 

@@ -6,7 +6,7 @@ namespace 낣;
 /// <summary>
 /// 체결 정보
 /// </summary>
-internal class FillMessage : 낣낒
+internal class FillMessage : HuobiOrderBook
 {
     private const string SnapshotEvent = "snapshot";
     private string eventType;

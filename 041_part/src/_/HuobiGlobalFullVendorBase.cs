@@ -889,7 +889,7 @@ namespace 낣
 
         private void PushLevel2(
             TSymbol symbol,
-            낣낒 depth)
+            HuobiOrderBook depth)
         {
             var time = depth.Time;
             var asks = depth.Asks;
@@ -916,7 +916,7 @@ namespace 낣
 
         private void PushDom(
             TSymbol symbol,
-            낣낒 depth)
+            HuobiOrderBook depth)
         {
             var time = depth.Time;
             var asks = from ask in depth.Asks

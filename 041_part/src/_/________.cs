@@ -126,7 +126,7 @@ internal class 낰냦 : 낣낔<낣냿>
         base.UnSubscribeSymbol(parameters);
     }
 
-    private void OnOrderBook(낣냿 symbol, 낣낒 orderBook)
+    private void OnOrderBook(낣냿 symbol, HuobiOrderBook orderBook)
     {
         // Each price level is read as a pair: index 0 is the price and index 1 is the size.
         var quote = new DOMQuote(symbol.UniqueSymbolId, orderBook.Time);

@@ -10,9 +10,9 @@ namespace HuobiGlobalFullVendor.API
     /// </summary>
     delegate void HuobiSymbolEventHandler<in TSymbol>(TSymbol symbol, 낣.낣넎 data) where TSymbol : IHuobiSymbol;
     delegate void HuobiSymbolMessageHandler<in TSymbol>(TSymbol symbol, 낰.낰냲 message) where TSymbol : IHuobiSymbol;
-    delegate void HuobiMessageHandler<in TSender>(TSender sender, 낣.낣낒 message);
+    delegate void HuobiMessageHandler<in TSender>(TSender sender, HuobiOrderBook message);
     delegate void HuobiQuoteHandler<in TSymbol>(TSymbol symbol, IHuobiQuote quote) where TSymbol : IHuobiSymbol;
-    delegate void HuobiUpdateHandler<in TSender>(TSender sender, 낣.낣낒 message);
+    delegate void HuobiUpdateHandler<in TSender>(TSender sender, HuobiOrderBook message);
     delegate void HuobiSymbolUpdateHandler<in TSymbol>(TSymbol symbol, 낣.낣넎 data) where TSymbol : IHuobiSymbol;
     delegate void HuobiQuoteUpdateHandler<in TSymbol>(TSymbol symbol, IHuobiQuote quote, 낰.낰냲 message, 낣.낣낿 details) where TSymbol : IHuobiSymbol;
 

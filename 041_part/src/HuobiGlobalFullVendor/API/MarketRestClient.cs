@@ -68,7 +68,7 @@ class MarketRestClient : 낣냆<낣냿>
 
 	protected override void 낿(낰넆<낣냿> instrument, StreamConnectionManager.Models.StreamMetadata streamMetaData, object message)
 	{
-		if (message is 낣낒 diff)
+		if (message is HuobiOrderBook diff)
 		{
 			// Non-snapshot updates of this message type are dropped and never reach the base
 			// handler.
