@@ -37,7 +37,7 @@ namespace HuobiGlobalFullVendor.API
 
 namespace 낰
 {
-    internal static class 낰냗
+    internal static class HuobiConverter
     {
         /// <summary>A stream update's time (Unix milliseconds) as UTC.</summary>
         internal static DateTime? 낿(long? milliseconds) => TimeHelper.ToDateTime(milliseconds);
@@ -47,7 +47,7 @@ namespace 낰
 namespace 낣
 {
     /// <summary>What every event of the spot private order stream carries: its kind and the order's type.</summary>
-    internal class 낣냶
+    internal class HuobiOrderEventBase
     {
         [JsonProperty("eventType")]
         public string EventType { get; set; }
@@ -95,7 +95,7 @@ namespace 낣
     {
     }
 
-    internal interface 낣낰
+    internal interface IHuobiTradeInfo
     {
         string AccountId { get; }
     }

@@ -147,14 +147,14 @@ namespace 낰
         /// GetValueOrDefault, unlike the nullable times below.
         /// </summary>
         public DateTime CreateTime =>
-            낰냗.낿(this.CreatedAtMs).GetValueOrDefault();
+            HuobiConverter.낿(this.CreatedAtMs).GetValueOrDefault();
 
         /// <summary>
         /// Stays null when the order has no cancel time, so callers can test whether it was
         /// cancelled.
         /// </summary>
         public DateTime? CanceledTime =>
-            낰냗.낿(this.CanceledAtMs);
+            HuobiConverter.낿(this.CanceledAtMs);
 
         [JsonProperty("status")]
         public HoubiGlobalDirevativeTriggerOrderStatus Status
@@ -169,7 +169,7 @@ namespace 낰
         /// Nullable for the same reason as CanceledTime; a missing "update_time" stays null.
         /// </summary>
         public DateTime? UpdateTime =>
-            낰냗.낿(this.UpdateTimeMs);
+            HuobiConverter.낿(this.UpdateTimeMs);
 
         public HoubiGlobalDirevativeTriggerEventType? EventType
         {

@@ -442,12 +442,12 @@ namespace 낣
                 낣낤.낒(additionalParameters, order.OrderPriceType == API.HoubiGlobalDirevativeOrderPriceType.PostOnly, 0);
 
                 낣낤.낿(additionalParameters, order.Offset == API.HoubiGlobalDirevativeOrderOffset.Close, 0);
-                낣낤.낿(additionalParameters, false, 낰.낰냗.낒(order.OrderPriceType), 0);
+                낣낤.낿(additionalParameters, false, 낰.HuobiConverter.낒(order.OrderPriceType), 0);
             }
             else if (this.triggerOrdersById.TryGetValue(parameters.OrderId, out var stopOrder))
             {
                 낣낤.낿(additionalParameters, stopOrder.Offset == API.HoubiGlobalDirevativeOrderOffset.Close, 0);
-                낣낤.낿(additionalParameters, false, 낰.낰냗.낒(stopOrder.OrderPriceType), 0);
+                낣낤.낿(additionalParameters, false, 낰.HuobiConverter.낒(stopOrder.OrderPriceType), 0);
             }
             else
             {
@@ -487,7 +487,7 @@ namespace 낣
 
             // Closing a position sends an immediate-or-cancel market request for the requested
             // close quantity. Anything that cannot fill at once is not left resting.
-            var placeOrderRequest = 낰.낰냢.낿(symbol, parameters.CloseQuantity, 낰.낰냗.낿(낰.낰냗.낿(position.Side)), TimeInForce.IOC);
+            var placeOrderRequest = 낰.낰냢.낿(symbol, parameters.CloseQuantity, 낰.HuobiConverter.낿(낰.HuobiConverter.낿(position.Side)), TimeInForce.IOC);
             var tradesResult      = this.ClosePositionRequest(symbol, placeOrderRequest, position, parameters, out var tradesResultError);
 
             if (tradesResult != null && tradesResult.IsSuccess)
@@ -1347,11 +1347,11 @@ namespace 낣
                 AccountId            = strings.FutureAccountID,
                 Price                = order.Price,
                 OrderId              = order.OrderId,
-                Side                 = 낰.낰냗.낿(order.Side),
+                Side                 = 낰.HuobiConverter.낿(order.Side),
                 TotalQuantity        = order.Volume,
-                OrderTypeId          = 낰.낰냗.낿(order.OrderPriceType, isPartialFilled),
-                Status               = 낰.낰냗.낿(order.Status),
-                TimeInForce          = 낰.낰냗.낿(order.OrderPriceType),
+                OrderTypeId          = 낰.HuobiConverter.낿(order.OrderPriceType, isPartialFilled),
+                Status               = 낰.HuobiConverter.낿(order.Status),
+                TimeInForce          = 낰.HuobiConverter.낿(order.OrderPriceType),
                 AverageFillPrice     = order.TradeAvgPrice ?? 0,
                 Comment              = order.ClientOrderId,
                 LastUpdateTime       = order.UpdateTime ?? order.CreateTime,
@@ -1376,7 +1376,7 @@ namespace 낣
                                               {
                                                   Id       = strings.OrderParameterOrderPriceTypeTitle,
                                                   NameKey  = loc.key(strings.OrderParameterOrderPriceTypeName),
-                                                  Value    = (int)낰.낰냗.낒(order.OrderPriceType),
+                                                  Value    = (int)낰.HuobiConverter.낒(order.OrderPriceType),
                                                   Visible  = false
                                               });
             }
@@ -1403,10 +1403,10 @@ namespace 낣
                 AccountId         = strings.FutureAccountID,
                 Price             = order.Price,
                 OrderId           = order.OrderId,
-                Side              = 낰.낰냗.낿(order.Side),
+                Side              = 낰.HuobiConverter.낿(order.Side),
                 TotalQuantity     = order.Volume,
                 OrderTypeId       = OrderType.Trigger,
-                TimeInForce       = 낰.낰냗.낿(order.OrderPriceType),
+                TimeInForce       = 낰.HuobiConverter.낿(order.OrderPriceType),
                 LastUpdateTime    = order.UpdateTime ?? order.CanceledTime ?? order.CreateTime,
                 TriggerPrice      = order.TriggerPrice,
                 AdditionalInfoItems = new List<AdditionalInfoItem>()
@@ -1416,12 +1416,12 @@ namespace 낣
             // used.
             if (eventType != null)
             {
-                messageOpenOrder.Status         = 낰.낰냗.낿(eventType.Value);
+                messageOpenOrder.Status         = 낰.HuobiConverter.낿(eventType.Value);
                 messageOpenOrder.OriginalStatus = eventType.Value.GetEnumMember();
             }
             else
             {
-                messageOpenOrder.Status         = 낰.낰냗.낿(order.Status);
+                messageOpenOrder.Status         = 낰.HuobiConverter.낿(order.Status);
                 messageOpenOrder.OriginalStatus = order.Status.GetEnumMember();
             }
 
@@ -1439,7 +1439,7 @@ namespace 낣
                                                      {
                                                          Id      = strings.OrderParameterOrderPriceTypeTitle,
                                                          NameKey = loc.key(strings.OrderParameterOrderPriceTypeName),
-                                                         Value   = (int)낰.낰냗.낒(order.OrderPriceType),
+                                                         Value   = (int)낰.HuobiConverter.낒(order.OrderPriceType),
                                                          Visible = false
                                                      });
 
@@ -1486,7 +1486,7 @@ namespace 낣
                 AccountId = strings.FutureAccountID,
                 Price     = trade.Price,
                 OrderId   = orderId,
-                Side      = 낰.낰냗.낿(side),
+                Side      = 낰.HuobiConverter.낿(side),
                 SymbolId  = symbol.UniqueSymbolId,
                 Quantity  = trade.Volume,
                 DateTime  = trade.CreateTime,
@@ -1507,7 +1507,7 @@ namespace 낣
                 OpenPrice    = position.Price,
                 PositionId = position.Id,
                 Quantity     = position.Volume,
-                Side         = 낰.낰냗.낿(position.Side)
+                Side         = 낰.HuobiConverter.낿(position.Side)
             };
 
         public virtual bool 낒(

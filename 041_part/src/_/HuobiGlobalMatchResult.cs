@@ -7,16 +7,16 @@ using Newtonsoft.Json;
 namespace 낣
 {
 	/// <summary>
-	/// Match result in the hyphenated field style; it fills the 낣낰 shape but carries no side,
+	/// Match result in the hyphenated field style; it fills the IHuobiTradeInfo shape but carries no side,
 	/// account or client order id.
 	/// </summary>
-	internal class HuobiGlobalMatchResult : 낣냶, 낣낰
+	internal class HuobiGlobalMatchResult : HuobiOrderEventBase, IHuobiTradeInfo
 	{
 		[JsonProperty("price")]
 		public double? Price { get; set; }
 
 		/// <summary>
-		/// Size is exposed read-only from filledAmount so 낣낰 consumers see the same name as on
+		/// Size is exposed read-only from filledAmount so IHuobiTradeInfo consumers see the same name as on
 		/// trade updates.
 		/// </summary>
 		public double? Size
@@ -52,7 +52,7 @@ namespace 낣
 		{
 			get
 			{
-				return 낰.낰냗.낿(createdAtTimestamp);
+				return 낰.HuobiConverter.낿(createdAtTimestamp);
 			}
 		}
 
@@ -68,9 +68,9 @@ namespace 낣
 		}
 
 		/// <summary>
-		/// Explicit implementation, so AccountId is visible only through the 낣낰 interface.
+		/// Explicit implementation, so AccountId is visible only through the IHuobiTradeInfo interface.
 		/// </summary>
-		string 낣낰.AccountId
+		string IHuobiTradeInfo.AccountId
 		{
 			get
 			{

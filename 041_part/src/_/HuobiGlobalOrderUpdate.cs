@@ -10,7 +10,7 @@ namespace 낣
 	/// Spot order update pushed by the exchange; the three raw timestamps stay public so the JSON
 	/// names bind, and the DateTime properties below convert them on read.
 	/// </summary>
-	internal class HuobiGlobalOrderUpdate : 낣냶
+	internal class HuobiGlobalOrderUpdate : HuobiOrderEventBase
 	{
 		[JsonProperty("tradeTime")]
 		public long? tradeTimestamp;
@@ -231,7 +231,7 @@ namespace 낣
 		{
 			get
 			{
-				return 낰.낰냗.낿(tradeTimestamp);
+				return 낰.HuobiConverter.낿(tradeTimestamp);
 			}
 		}
 
@@ -239,7 +239,7 @@ namespace 낣
 		{
 			get
 			{
-				return 낰.낰냗.낿(orderCreateTimestamp);
+				return 낰.HuobiConverter.낿(orderCreateTimestamp);
 			}
 		}
 
@@ -247,7 +247,7 @@ namespace 낣
 		{
 			get
 			{
-				return 낰.낰냗.낿(lastActTimestamp);
+				return 낰.HuobiConverter.낿(lastActTimestamp);
 			}
 		}
 	}

@@ -7,10 +7,10 @@ using Newtonsoft.Json;
 namespace 낣
 {
 	/// <summary>
-	/// Trade execution from the order channel; it shares the 낣낰 shape with the match result so both
+	/// Trade execution from the order channel; it shares the IHuobiTradeInfo shape with the match result so both
 	/// can be handled alike.
 	/// </summary>
-	internal class HuobiGlobalTradeUpdate : 낣냶, 낣낰
+	internal class HuobiGlobalTradeUpdate : HuobiOrderEventBase, IHuobiTradeInfo
 	{
 		/// <summary>
 		/// Kept as a raw long so the JSON name binds; TradeTime converts it on read.
@@ -139,7 +139,7 @@ namespace 낣
 		{
 			get
 			{
-				return 낰.낰냗.낿(tradeTimestamp);
+				return 낰.HuobiConverter.낿(tradeTimestamp);
 			}
 		}
 	}

@@ -342,7 +342,7 @@ internal abstract class 낣낔<T> : 낣냋 where T : 낣낙
                 {
                     Price = trade.Price,
                     TicksLeft = num3,
-                    AggressorFlag = 낰냗.낿(trade.Side),
+                    AggressorFlag = HuobiConverter.낿(trade.Side),
                     Volume = num4,
                     QuoteAssetVolume = ((s.SymbolType == SymbolType.Crypto) ? (trade.Price * num4) : double.NaN),
                 });
@@ -449,7 +449,7 @@ internal abstract class 낣낔<T> : 낣냋 where T : 낣낙
             )
             {
                 TradeId = trade.TradeId,
-                AggressorFlag = 낰냗.낿(trade.Side),
+                AggressorFlag = HuobiConverter.낿(trade.Side),
                 QuoteAssetVolume = ((symbol.SymbolType == SymbolType.Crypto) ? (trade.Price * trade.Amount) : double.NaN),
             }
         );
