@@ -33,7 +33,7 @@ public enum DateTimeRangeType
     // the DOM sessions' ranges (007 Plugins/Shared/DomSessions): a period back from now; the calendar period holding now
     Continuous = Backward,
     Broken = Current,
-    // the DOM volume-analysis column's ranges (007 src/_/__.7.cs): a period back from now; the trading session holding now
+    // the DOM volume-analysis column's ranges (007 src/_/VolumeAnalysisRenderer.cs): a period back from now; the trading session holding now
     Last = Backward,
     CurrentTradingSession = 51,
     // the DOM volume-profile table's default: the calendar period holding now, from its start on (cols20b)

@@ -582,7 +582,7 @@ public class DomControlTests
         Assert.Equal("BUY-LIMIT 2", string.Join(" ", texts.Select(t => t.GetType().GetField("Text")?.GetValue(t) ?? t.GetType().GetProperty("Text")!.GetValue(t))));
     }
 
-    // The DOM's book columns are src/_'s own (SizeColumn, the orders count 냤낹, the cumulative count 냤내): with no
+    // The DOM's book columns are src/_'s own (SizeColumn, the orders count CountRenderer, the cumulative count CumulativeCountRenderer): with no
     // totals from the feed the size columns total the book's sides, the count column shows each level's orders (one quote
     // each) and the bid cumulative count column the orders summed from the best bid down.
     [Fact]
@@ -613,7 +613,7 @@ public class DomControlTests
         }
     }
 
-    // The DOM's book-changes columns are src/_'s own (냤냏 on ScalperRendererWithTradesProfile, fed by the model's
+    // The DOM's book-changes columns are src/_'s own (ScalperLiquidityChangesRenderer on ScalperRendererWithTradesProfile, fed by the model's
     // liquidity changes): in the bid changes column, with its rise/fall colours set in its settings, a level whose size
     // grew is written in the rise colour, one whose size then fell in the fall colour.
     [Fact]
@@ -803,7 +803,7 @@ public class DomControlTests
         Assert.Equal(0d, column.TotalValue);
     }
 
-    // The DOM's comment column is src/_'s price notes column (냤낝): a click on a row asks the host to open the note
+    // The DOM's comment column is src/_'s price notes column (OrderCommentRenderer): a click on a row asks the host to open the note
     // editor over it (an open-plugin command carrying the note and a callback); the text entered there becomes the row's
     // note, which the row's menu then offers to edit or remove (besides clearing all notes).
     [Fact]
@@ -839,7 +839,7 @@ public class DomControlTests
         Assert.Equal(1, column.GetMenuItems(new NativeMouseEventArgs(NativeMouseButtons.Right, 1, row.X, model.PriceToPixel(column.Rectangle.Top, 100.5) + 3, 0)).Count());
     }
 
-    // The DOM's volume-analysis columns are src/_'s volume profile of a range (냤냛): shown, the volume column adds up
+    // The DOM's volume-analysis columns are src/_'s volume profile of a range (VolumeAnalysisRenderer): shown, the volume column adds up
     // the trades of its range (the last day) from the symbol's history, and each price's bar is as wide as its share of
     // the greatest: 6 lots at 100 fill the column, 2 at 99.5 a third of it, none at 99 nothing.
     [Fact]

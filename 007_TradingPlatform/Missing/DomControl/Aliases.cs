@@ -16,30 +16,30 @@ global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;
 // The book columns' side, order-type provider and owner are the src/_ columns' hidden 너낦, 너낡 (cols20).
 global using Quantity = 너.너낦;
 global using IShowSpread = 너.너낡;
-// The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, 냤낹 and 냤내 (cols20).
+// The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, CountRenderer and CumulativeCountRenderer (cols20).
 global using SizeRenderer = 냤.SizeColumn;
-global using CountRenderer = 냤.냤낹;
-global using CumulativeCountRenderer = 냤.냤내;
-global using IScalperCacheClientRenderer = 너.너냄;
-// The DOM's book changes and their numbers columns are src/_'s 냤냏 and 냤넂 (______.cs, ______.2.cs) (cols20).
-global using ScalperLiquidityChangesRenderer = 냤.냤냏;
-global using ScalperLiquidityChangesNumbersRenderer = 냤.냤넂;
-// The DOM's P/L column is Plugins/Scalper's PnlColumn; its cell style is src/_'s row style 너낽 of kind 너냵 (cols20).
+global using CountRenderer = 냤.CountRenderer;
+global using CumulativeCountRenderer = 냤.CumulativeCountRenderer;
+global using IScalperCacheClientRenderer = 너.IScalperCacheClientRenderer;
+// The DOM's book changes and their numbers columns are src/_'s ScalperLiquidityChangesRenderer and ScalperLiquidityChangesNumbersRenderer (ScalperLiquidityChangesRenderer.cs, ScalperLiquidityChangesNumbersRenderer.cs) (cols20).
+global using ScalperLiquidityChangesRenderer = 냤.ScalperLiquidityChangesRenderer;
+global using ScalperLiquidityChangesNumbersRenderer = 냤.ScalperLiquidityChangesNumbersRenderer;
+// The DOM's P/L column is Plugins/Scalper's PnlColumn; its cell style is src/_'s row style CellStyle of kind CellStyleType (cols20).
 global using ProfitLossRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.PnlColumn;
-global using CellStyle = 너.너낽;
-global using CellStyleType = 너.너냵;
+global using CellStyle = 너.CellStyle;
+global using CellStyleType = 너.CellStyleType;
 // The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn, a cache client (cols20).
 global using RecentLastTradeSizeRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.Columns.RecentLastTradeSizeColumn;
-global using IClientColumn = 너.너냄;
-// The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s 냤냥 (cols20).
-global using ScalperLiquidityChangesRendererBase = 냤.냤냥;
-// The DOM's comment column is src/_'s price notes column 냤낝 (__.2.2.cs on __.3.2.cs's 냤낛) (cols20).
-global using OrderCommentRenderer = 냤.냤낝;
-// The DOM's volume-analysis columns are src/_'s volume profile of a range 냤냛 (__.7.cs) (cols20b).
-global using VolumeAnalysisRenderer = 냤.냤냛;
-// The volume-analysis columns' reload kinds (냤냛's ReloadType) are SimpleVolsProfileColumn's 너낓; the DOM's volume-profile
+global using IClientColumn = 너.IScalperCacheClientRenderer;
+// The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s ScalperLiquidityChangesRendererBase (cols20).
+global using ScalperLiquidityChangesRendererBase = 냤.ScalperLiquidityChangesRendererBase;
+// The DOM's comment column is src/_'s price notes column OrderCommentRenderer (OrderCommentRenderer.cs on __.3.2.cs's 냤낛) (cols20).
+global using OrderCommentRenderer = 냤.OrderCommentRenderer;
+// The DOM's volume-analysis columns are src/_'s volume profile of a range VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs) (cols20b).
+global using VolumeAnalysisRenderer = 냤.VolumeAnalysisRenderer;
+// The volume-analysis columns' reload kinds (VolumeAnalysisRenderer's ReloadType) are SimpleVolsProfileColumn's ReloadType; the DOM's volume-profile
 // table is src/_'s SimpleVolsProfileColumn (cols20b).
-global using ReloadType = 너.너낓;
+global using ReloadType = 너.ReloadType;
 global using ScalperVolumeAnalysisRenderer = 냤.SimpleVolsProfileColumn;
 // The DOM's new-order hint (order type and quantity beside the cursor over a trading column) is src/_'s OrderHintRenderer
 // on the control as its cursor, price and order-type provider (audit007).

@@ -146,7 +146,7 @@ namespace 너
 
     /// <summary>A column that feeds on one of the model's caches (book changes, recent trades): the cache runs while one is active
     /// (src/_'s hidden name; IScalperCacheClientRenderer is its alias).</summary>
-    public interface 너냄
+    public interface IScalperCacheClientRenderer
     {
         bool IsActiveCacheClient { get; }
     }

@@ -125,7 +125,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
 
     /// <summary>The cumulative book changes: the sum of a price's size changes since the values were last reset (the
     /// liquidity changes' cumulative values), per side, on src/_'s book-changes base (no repository twin; cols20).</summary>
-    internal class ScalperLiquidityCumulativeChangesRenderer : 냤.냤냥
+    internal class ScalperLiquidityCumulativeChangesRenderer : 냤.ScalperLiquidityChangesRendererBase
     {
         public ScalperLiquidityCumulativeChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl)
         {

@@ -1,7 +1,7 @@
 // DOM columns (cols20, issue 20): the absent bases of Plugins/Scalper's PnlColumn (the DOM's P/L column), written from
 // it: ScalperPriceColumn, a DOM column keyed by the rows' prices, on ScalperColumnBase (the base PnlColumn casts to for a
 // row's text brush), both on src/_'s DOM column base 냤냒 under the names PnlColumn uses; its string table LocalStrings
-// (markers made from each name); its cell style CellStyle/CellStyleType = src/_'s 너낽/너냵 (aliases in Aliases.cs).
+// (markers made from each name); its cell style CellStyle/CellStyleType = src/_'s CellStyle/CellStyleType (aliases in Aliases.cs).
 // Also the absent base of Plugins/Scalper/Columns' RecentLastTradeSizeColumn (the DOM's recent last-trade size column):
 // ScalperLastTradeSizeColumn, a DOM column reading the DOM model's last trade (LastTradeData), and the setting keys and
 // texts it names (InternalSettingNames, Constants, Strings: markers).

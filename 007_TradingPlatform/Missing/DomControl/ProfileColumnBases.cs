@@ -1,8 +1,8 @@
 // DOM columns (cols20, issue 20): the absent base 냤냒 of src/_'s DOM columns that draw their own cells
 // (ScalperRendererWithTradesProfile and the book-changes columns on it), written from those columns: a DOM column (cells
-// per row of the ladder) with the row's text brush 넌, the row's style 낒 (a highlight of the row: 너낽 of kind 너냵), the
+// per row of the ladder) with the row's text brush 넌, the row's style 낒 (a highlight of the row: CellStyle of kind CellStyleType), the
 // text format 낒낻냷 of the column's alignment, the widest text drawn 낒낻냲 (fitted to on a double click of the header's
-// edge), a bracket 낿 around a cell and its context menu. Also the book-changes columns' base 냤냥 (ScalperRendererWithTradesProfile
+// edge), a bracket 낿 around a cell and its context menu. Also the book-changes columns' base ScalperLiquidityChangesRendererBase (ScalperRendererWithTradesProfile
 // under the names the columns use), their provider 난냊 (the DOM model's liquidity changes) and the histogram's enums.
 using System;
 using System.Collections.Generic;
@@ -93,10 +93,10 @@ namespace 냤
         }
 
         /// <summary>The row's highlight (the column's back colour of the row), or none.</summary>
-        protected 너.너낽 낒(ScalperDataItemBase item)
+        protected 너.CellStyle 낒(ScalperDataItemBase item)
         {
             var back = GetCellBackColor(item);
-            return back.IsEmpty ? new 너.너낽(너.너냵.All, null, null, null) : new 너.너낽(너.너냵.Highlight, null, new SolidBrush(back), null);
+            return back.IsEmpty ? new 너.CellStyle(너.CellStyleType.All, null, null, null) : new 너.CellStyle(너.CellStyleType.Highlight, null, new SolidBrush(back), null);
         }
 
         /// <summary>Draws a bracket on each side of a cell (a 4 px arm, a bar and a 4 px arm, 1 px inside the edge, as the
@@ -125,13 +125,13 @@ namespace 냤
     }
 
     /// <summary>
-    /// The book-changes columns' base: ScalperRendererWithTradesProfile under the names 냤냏/냤넂 use (values and range of
+    /// The book-changes columns' base: ScalperRendererWithTradesProfile under the names ScalperLiquidityChangesRenderer/ScalperLiquidityChangesNumbersRenderer use (values and range of
     /// a level 낿, the provider 낒냩냍, the change colours' brushes, formatted values 낒냩넉); its menu's reset item resets the
     /// provider's values for the column (SubscribeProviderReset).
     /// </summary>
-    internal abstract class 냤냥 : ScalperRendererWithTradesProfile
+    internal abstract class ScalperLiquidityChangesRendererBase : ScalperRendererWithTradesProfile
     {
-        protected 냤냥(ScalperGeneralSettings settings, Level2ModelBase model, 난.난냊 provider, IModifierKeys modifierKeys) : base(settings, model, provider, modifierKeys)
+        protected ScalperLiquidityChangesRendererBase(ScalperGeneralSettings settings, Level2ModelBase model, 난.난냊 provider, IModifierKeys modifierKeys) : base(settings, model, provider, modifierKeys)
         {
         }
 
@@ -177,7 +177,7 @@ namespace 난
 namespace 너
 {
     /// <summary>A row style's kind: none (All), a back/text highlight, or a bracket around the cell.</summary>
-    internal enum 너냵
+    internal enum CellStyleType
     {
         All,
         Highlight,
@@ -217,7 +217,7 @@ namespace 난
     using TradingPlatform.PresentationLayer.Plugins;
 
     /// <summary>
-    /// The price notes column's controller (written from 냤낛/냤낝, cols20): switched with the column's visibility, its
+    /// The price notes column's controller (written from 냤낛/OrderCommentRenderer, cols20): switched with the column's visibility, its
     /// settings shown in the column's basic group and its menu items added to the column's menu. Its jobs are the notes'
     /// import and export (src/_'s ScalperComment*Action), which stand on absent wrappers and are out: it offers none.
     /// </summary>

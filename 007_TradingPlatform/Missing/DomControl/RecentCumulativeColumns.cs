@@ -7,7 +7,7 @@
 // of a value, the cell alignment and value visualisation; the column's menu offers a reset of its side's levels, handed
 // to the control by SubscribeProviderReset (the handler DOMControl gives). The setting keys and texts (ColumnHelper,
 // ColumnIdHelper) are a hidden table: markers made from each name.
-global using DOMItemBrushesType = 너.너냵;
+global using DOMItemBrushesType = 너.CellStyleType;
 
 using System;
 using System.Collections.Generic;
@@ -20,7 +20,7 @@ namespace ScalperPriceLadder.Columns
 {
     /// <summary>A column fed by the model's recent cumulative levels: the side (level type) it shows and whether it feeds
     /// on the cache now.</summary>
-    internal interface IScalperColumnBase : 너.너냄
+    internal interface IScalperColumnBase : 너.IScalperCacheClientRenderer
     {
         RecentCumulativeLevelType LevelType { get; }
     }
@@ -78,7 +78,7 @@ namespace ScalperPriceLadder.Columns
         protected virtual Brush GetForeBrush(int rowIndex) => this.GetFontBrush(rowIndex);
 
         /// <summary>The brushes the row is configured with (its highlight), or none.</summary>
-        protected 너.너낽 GetConfiguredDOMItemBrushes(ScalperDataItemBase item) => this.GetCellStyle(item);
+        protected 너.CellStyle GetConfiguredDOMItemBrushes(ScalperDataItemBase item) => this.GetCellStyle(item);
 
         /// <summary>Brackets a cell (the last trade's row).</summary>
         protected void ShowLastTradeBorders(Graphics gr, Rectangle cell, Pen pen) => this.DrawBracket(gr, cell, pen);

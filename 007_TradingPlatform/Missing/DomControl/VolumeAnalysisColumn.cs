@@ -1,8 +1,8 @@
-// DOM columns (cols20b, issue 20): what src/_'s volume-analysis column 냤냛 (__.7.cs, the control's VolumeAnalysisRenderer)
+// DOM columns (cols20b, issue 20): what src/_'s volume-analysis column VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs, the control's VolumeAnalysisRenderer)
 // stands on and lacks, written from it: its base 냤낼 (a DOM column on 냤냒 with the last trade's size drawn on the last
 // price's row, 낿, when ShowLTS), the colour processor 난냷 (a value threshold past which a level takes its own colours),
 // the bar alignment, the reload kinds, the cell colouring kinds, the standard ranges 너낶 and the setting keys
-// ScalperResource (a hidden table: markers made from each name), and the reload kind 너낓 (냤냛's ReloadType) of the
+// ScalperResource (a hidden table: markers made from each name), and the reload kind ReloadType (VolumeAnalysisRenderer's ReloadType) of the
 // volume-profile table SimpleVolsProfileColumn. The control calls both by the written renderers' names (Refresh,
 // ResetVolumeAnalysis/ResetCache, RestoreAnalysisFromCache/RestoreCachedValues, OnCustomTickSizeChanged): the columns'
 // own reloads under them.
@@ -114,7 +114,7 @@ namespace 냤
 
     /// <summary>The control's calls of the volume-analysis column: a refresh recalculates the range (a restore reloads it
     /// from the vendor), a reset counts from now on, a restore of the reset counts the whole range again.</summary>
-    internal partial class 냤냛
+    internal partial class VolumeAnalysisRenderer
     {
         public void Refresh(TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.VolumeAnalysisRefreshMode mode) => RequestReload(mode == TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.VolumeAnalysisRefreshMode.Restore ? ReloadType.Global : ReloadType.Full);
 
@@ -215,10 +215,10 @@ namespace 난
 
 namespace 너
 {
-    /// <summary>The kinds of a volume-analysis column's reload (ReloadType in __.7.cs), the stronger the greater: new
+    /// <summary>The kinds of a volume-analysis column's reload (ReloadType in VolumeAnalysisRenderer.cs), the stronger the greater: new
     /// trades from the last reload on (Local), from now on (Update), the whole range (Full), the whole range reloaded
     /// from the vendor (Global).</summary>
-    internal enum 너낓
+    internal enum ReloadType
     {
         None,
         Local,

@@ -4,7 +4,7 @@ using System.Linq;
 
 namespace 냤;
 
-internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.너냄
+internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperCacheClientRenderer
 {
 	private const string XSymbol = "x";
 
@@ -286,8 +286,8 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.너냄
 				X = base.Rectangle.X,
 				Y = (int)rect.Y
 			};
-			너.너낽 itemStyle = 낒(dataItem);
-			isBracketed = itemStyle.Type == 너.너냵.낒냶냿;
+			너.CellStyle itemStyle = 낒(dataItem);
+			isBracketed = itemStyle.Type == 너.CellStyleType.낒냶냿;
 			if (itemStyle.CellBrush != null)
 			{
 				gr.FillRectangle(itemStyle.CellBrush, cellRect);

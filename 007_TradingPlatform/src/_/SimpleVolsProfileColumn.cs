@@ -36,7 +36,7 @@ namespace 냤
         private bool showOnlyCurrentSession;
         private int profilesCount;
         private int uniqueId;
-        private 너.너낓 reloadRequest;
+        private 너.ReloadType reloadRequest;
         private bool isPartialUpdate;
         private DateTime lastUpdateStart;
         private ISessionsContainer innerSessionContainer;
@@ -76,7 +76,7 @@ namespace 냤
                     return;
 
                 range = value;
-                RequestReload(너.너낓.낒냶냊);
+                RequestReload(너.ReloadType.낒냶냊);
             }
         }
 
@@ -92,7 +92,7 @@ namespace 냤
             set => uniqueId = value;
         }
 
-        private 너.너낓 ReloadRequest
+        private 너.ReloadType ReloadRequest
         {
             get => this.reloadRequest;
             // Setting the value that LoadProfiles ignores leaves isPartialUpdate alone, so a
@@ -101,8 +101,8 @@ namespace 냤
             set
             {
                 this.reloadRequest = value;
-                if (value != 너.너낓.낒냶냓)
-                    this.isPartialUpdate = value == 너.너낓.낒냶냷 || value == 너.너낓.낒냶냌;
+                if (value != 너.ReloadType.낒냶냓)
+                    this.isPartialUpdate = value == 너.ReloadType.낒냶냷 || value == 너.ReloadType.낒냶냌;
             }
         }
 
@@ -121,7 +121,7 @@ namespace 냤
                     return;
 
                 this.innerSessionContainer = value;
-                this.RequestReload(너.너낓.낒냶냛);
+                this.RequestReload(너.ReloadType.낒냶냛);
             }
         }
 
@@ -174,7 +174,7 @@ namespace 냤
             IsSupportedValueVisualisationSettings = false;
             ContentAligment = NativeAlignment.Center;
             this.range = new DateTimeRange(Period.DAY1, DateTimeRangeType.Forward);
-            ReloadRequest = 너.너낓.낒냶냓;
+            ReloadRequest = 너.ReloadType.낒냶냓;
             ShowOnlyCurrentSession = default;
             profilesCount = 1;
 
@@ -353,7 +353,7 @@ namespace 냤
                         this.profilesCount = updatedCountValue;
                         // A change in count assigns the request directly instead of going through
                         // RequestReload, so it replaces any pending request whatever its order.
-                        ReloadRequest = 너.너낓.낒냶냛;
+                        ReloadRequest = 너.ReloadType.낒냶냛;
                     }
                 }
 
@@ -505,7 +505,7 @@ namespace 냤
             if (Visible && Range != null && Core.Instance.TimeUtils.DateTimeUtcNow >= Range.From && Math.Abs((Range.From - oldFrom).TotalMinutes) > 1)
             {
                 Range.Update();
-                this.RequestReload(너.너낓.낒냶냊);
+                this.RequestReload(너.ReloadType.낒냶냊);
                 rangeChanged = true;
             }
             else if (ShowOnlyCurrentSession)
@@ -529,37 +529,37 @@ namespace 냤
                 this.delayedUpdatePending = false;
                 // The kind of the last real request picks the delayed load: 낒냶냌 after a partial
                 // request, otherwise 낒냶냷.
-                var reloadRequest = this.isPartialUpdate ? 너.너낓.낒냶냌 : 너.너낓.낒냶냷;
+                var reloadRequest = this.isPartialUpdate ? 너.ReloadType.낒냶냌 : 너.ReloadType.낒냶냷;
                 this.LoadProfiles(reloadRequest);
             }
 
             // The pending request is reset only after LoadProfiles returns. A request raised
             // during the load is therefore overwritten.
-            if (Visible && this.ReloadRequest != 너.너낓.낒냶냓)
+            if (Visible && this.ReloadRequest != 너.ReloadType.낒냶냓)
             {
                 this.LoadProfiles(this.ReloadRequest);
-                this.ReloadRequest = 너.너낓.낒냶냓;
+                this.ReloadRequest = 너.ReloadType.낒냶냓;
             }
         }
 
         public void ReloadAll()
         {
-            this.RequestReload(너.너낓.낒냶냛);
+            this.RequestReload(너.ReloadType.낒냶냛);
         }
 
         public void Update()
         {
-            this.RequestReload(너.너낓.낒냶냷);
+            this.RequestReload(너.ReloadType.낒냶냷);
         }
 
         public void Reload()
         {
-            this.RequestReload(너.너낓.낒냶냊);
+            this.RequestReload(너.ReloadType.낒냶냊);
         }
 
-        private void LoadProfiles(너.너낓 request = 너.너낓.낒냶냊)
+        private void LoadProfiles(너.ReloadType request = 너.ReloadType.낒냶냊)
         {
-            if (request == 너.너낓.낒냶냓)
+            if (request == 너.ReloadType.낒냶냓)
                 return;
 
             // Old calculations are dropped before the range is refreshed, so every request, even
@@ -605,12 +605,12 @@ namespace 냤
             var sessionsContainer = this.InnerSessionContainer ?? DataModel.SessionsContainer;
             // 낒냶냷 calculates only from now onward and records that start. 낒냶냌 later resumes from
             // it, but only if it lies after the range start.
-            if (request == 너.너낓.낒냶냷)
+            if (request == 너.ReloadType.낒냶냷)
             {
                 currStart = Core.Instance.TimeUtils.DateTimeUtcNow;
                 this.lastUpdateStart = currStart;
             }
-            else if (request == 너.너낓.낒냶냌)
+            else if (request == 너.ReloadType.낒냶냌)
             {
                 if (this.lastUpdateStart != default && this.lastUpdateStart > currStart)
                 {
@@ -637,7 +637,7 @@ namespace 냤
                     FilteredVolume = DataModel.VolumeAnalysisFilterVolume,
                     CustomStep = 1,
                     DeltaCalculationType = VolumeProfileUtils.ConvertToDeltaCalculationType(DataModel.DeltaCalculationType, 낒날넎.Symbol),
-                    ForceReload = request == 너.너낓.낒냶냛,
+                    ForceReload = request == 너.ReloadType.낒냶냛,
                     CustomTickSize = DataModel.CustomTickSize,
                     SessionsContainer = sessionsContainer,
                     CalculatePriceLevels = true
@@ -651,10 +651,10 @@ namespace 냤
             this.intervals.Sort((p, n) => p.Interval.From.Ticks.CompareTo(n.Interval.From.Ticks));
         }
 
-        public void RequestReload(너.너낓 request = 너.너낓.낒냶냊)
+        public void RequestReload(너.ReloadType request = 너.ReloadType.낒냶냊)
         {
             // A request replaces the pending one only when it compares greater, so the order of
-            // the 너.너낓 members decides which reload wins when several are asked for in one tick.
+            // the 너.ReloadType members decides which reload wins when several are asked for in one tick.
             if (request > ReloadRequest)
                 this.ReloadRequest = request;
         }

@@ -18,7 +18,7 @@ namespace 냤
 	/// <summary>
 	/// Scalper item: volume profile for symbol (target = symbol) based on selected range and field type.
 	/// </summary>
-	partial class 냤냛 : 냤낼
+	partial class VolumeAnalysisRenderer : 냤낼
 	{
 		public override string ColumnId => "929A57A4-33E3-497F-8B62-007C32C5297C";
 
@@ -187,7 +187,7 @@ namespace 냤
 		/// <summary>
 		/// Create a new instance of volume profile.
 		/// </summary>
-		public 냤냛(ScalperGeneralSettings generalSettings, DOMDataModelBase domMachine, IModifierKeys modifierKeys)
+		public VolumeAnalysisRenderer(ScalperGeneralSettings generalSettings, DOMDataModelBase domMachine, IModifierKeys modifierKeys)
 			: base(generalSettings, domMachine, modifierKeys)
 		{
 			AllowCustomizeForeColor = false;

@@ -4,14 +4,14 @@ namespace 너
     /// Immutable style bundle for one ladder row; the draw loop applies the brushes only when Type
     /// is not All, and the pen only for the bracket type.
     /// </summary>
-    internal class 너낽
+    internal class CellStyle
     {
-        public 너냵 Type { get; private set; }
+        public CellStyleType Type { get; private set; }
         public System.Drawing.Brush FontBrush { get; private set; }
         public System.Drawing.Brush CellBrush { get; private set; }
         public System.Drawing.Pen BracketPen { get; private set; }
 
-        public 너낽(너냵 type, System.Drawing.Brush fontBrush, System.Drawing.Brush cellBrush, System.Drawing.Pen bracketPen)
+        public CellStyle(CellStyleType type, System.Drawing.Brush fontBrush, System.Drawing.Brush cellBrush, System.Drawing.Pen bracketPen)
         {
             Type = type;
             FontBrush = fontBrush;

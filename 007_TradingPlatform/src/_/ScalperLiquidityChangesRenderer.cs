@@ -14,7 +14,7 @@ namespace 냤
    /// Column that shows how much liquidity changed at each price level, with text and background
    /// brushes picked by the sign of the change.
    /// </summary>
-   internal class 냤냏 : 냤냥
+   internal class ScalperLiquidityChangesRenderer : ScalperLiquidityChangesRendererBase
    {
       public override String ColumnId => DataType switch
       {
@@ -23,7 +23,7 @@ namespace 냤
          _ => g.qf.낚낣()
       };
 
-      public 냤냏(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, 난냊 domDataWindow, IModifierKeys modifierKeys)
+      public ScalperLiquidityChangesRenderer(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, 난냊 domDataWindow, IModifierKeys modifierKeys)
          : base(settings, ladderModel, domDataWindow, modifierKeys)
       {
          // Change sizes can be negative, so this column opts into separate positive and negative

@@ -9,7 +9,7 @@ namespace 냤
     /// <summary>
     /// Column showing the number of orders per price row.
     /// </summary>
-    internal class 냤낹 : 냤냈
+    internal class CountRenderer : 냤냈
     {
         public override string ColumnId => g.qf.낺넑();
 
@@ -26,7 +26,7 @@ namespace 냤
             ? 낒냁낫.AsksCountTotal
             : double.NaN;
 
-        public 냤낹(ScalperGeneralSettings generalSettings, DOMDataModelBase DOMDataModelBase, IModifierKeys modifierKeys, IGetOrderParameters getOrderParameters, 너.너낡 action, 너.너낵 actionCancel, INativeWindow mainWindow) : base(generalSettings, DOMDataModelBase, modifierKeys, getOrderParameters, action, actionCancel, mainWindow)
+        public CountRenderer(ScalperGeneralSettings generalSettings, DOMDataModelBase DOMDataModelBase, IModifierKeys modifierKeys, IGetOrderParameters getOrderParameters, 너.너낡 action, 너.너낵 actionCancel, INativeWindow mainWindow) : base(generalSettings, DOMDataModelBase, modifierKeys, getOrderParameters, action, actionCancel, mainWindow)
         {
             AllowFormatQuantity = false;
         }

@@ -10,11 +10,11 @@ namespace 냤
     /// <summary>
     /// Column showing the cumulative size at each price row.
     /// </summary>
-    internal class 냤내 : 냤냫
+    internal class CumulativeCountRenderer : 냤냫
     {
         public override string ColumnId => g.qf.낺낕();
 
-        public 냤내(ScalperGeneralSettings generalSettings, Level2ModelBase level2DataModel, IModifierKeys modifierKeys) : base(generalSettings, level2DataModel, modifierKeys)
+        public CumulativeCountRenderer(ScalperGeneralSettings generalSettings, Level2ModelBase level2DataModel, IModifierKeys modifierKeys) : base(generalSettings, level2DataModel, modifierKeys)
         {
         }
 

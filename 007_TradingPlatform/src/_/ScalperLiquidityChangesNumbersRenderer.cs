@@ -14,7 +14,7 @@ namespace 냤
    /// Column that shows how many times liquidity changed at each price level. Counts carry no sign,
    /// so one colour is used for all values.
    /// </summary>
-   internal class 냤넂 : 냤냥
+   internal class ScalperLiquidityChangesNumbersRenderer : ScalperLiquidityChangesRendererBase
    {
       public override String ColumnId => DataType switch
       {
@@ -23,7 +23,7 @@ namespace 냤
          _ => g.qf.낚낿(),
       };
 
-      public 냤넂(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, 난냊 domDataWindow, IModifierKeys modifierKeys)
+      public ScalperLiquidityChangesNumbersRenderer(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, 난냊 domDataWindow, IModifierKeys modifierKeys)
          : base(settings, ladderModel, domDataWindow, modifierKeys)
       {
          낒냩넉 = false;

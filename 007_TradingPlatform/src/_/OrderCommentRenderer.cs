@@ -15,14 +15,14 @@ namespace 냤
     /// Interactive notes column: clicking a price row opens an editor, the context menu offers
     /// edit, remove and clear-all, and the hovered row is outlined.
     /// </summary>
-    internal class 냤낝 : 냤낛
+    internal class OrderCommentRenderer : 냤낛
     {
         private readonly INativeControl _nativeControl;
         private bool _isEditing;
 
         public override string ColumnId => g.qf.낺넁();
 
-        public 냤낝(ScalperGeneralSettings generalSettings, DOMDataModelBase DOMDataModelBase, Level2ModelBase level2DataModel, INativeControl nativeControl) : base(generalSettings, level2DataModel, nativeControl as IModifierKeys)
+        public OrderCommentRenderer(ScalperGeneralSettings generalSettings, DOMDataModelBase DOMDataModelBase, Level2ModelBase level2DataModel, INativeControl nativeControl) : base(generalSettings, level2DataModel, nativeControl as IModifierKeys)
         {
             _nativeControl = nativeControl;
             _commentController = new 냣.냣냇(CommentCache);
