@@ -251,7 +251,7 @@ public class DomControlTests
         var byPrice = Field<System.Collections.IDictionary>(buy, "_visibleObjectsByPrice");
         var sellByPrice = Field<System.Collections.IDictionary>(sell, "_visibleObjectsByPrice");
         Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(99d) && sellByPrice.Contains(101d), 60000));
-        Assert.Equal(("냤냀", "ScalperTakeProfitTool"), (byPrice[99d]!.GetType().Name, sellByPrice[101d]!.GetType().Name));
+        Assert.Equal(("ScalperOrderTool", "ScalperTakeProfitTool"), (byPrice[99d]!.GetType().Name, sellByPrice[101d]!.GetType().Name));
 
         var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
         void Drag(ScalperColumnRendererBase column, double from, double to)
@@ -358,7 +358,7 @@ public class DomControlTests
 
         Open();
         Assert.True(SpinWait.SpinUntil(() => byPrice.Contains(100d), 60000));
-        Assert.Equal("냤냞", byPrice[100d]!.GetType().Name);
+        Assert.Equal("ScalperPositionTool", byPrice[100d]!.GetType().Name);
         using (var bitmap = new Bitmap(600, 400))
         using (var gr = Graphics.FromImage(bitmap))
             buy.Draw(gr);
@@ -369,7 +369,7 @@ public class DomControlTests
             Assert.Contains(Headless.Commands, c => c is ApplicationCommandOpenPlugin { Parameters: { } p } && p.ContainsValue(position));
 
         Open();
-        Assert.True(SpinWait.SpinUntil(() => byPrice[100d]?.GetType().Name == "너날", 60000));
+        Assert.True(SpinWait.SpinUntil(() => byPrice[100d]?.GetType().Name == "ScalperPositionGroupTool", 60000));
         var ids = Core.Instance.Positions.Where(p => p.Symbol == symbol).Select(p => p.Id).ToList();
         Click(control, NativeMouseButtons.Right, row);
         Assert.True(SpinWait.SpinUntil(() => { lock (vendor.Closed) return ids.Count == 2 && ids.All(vendor.Closed.Contains); }, 60000));

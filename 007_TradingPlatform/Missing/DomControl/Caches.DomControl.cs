@@ -33,8 +33,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
 {
     public static partial class ScalperStrings
     {
-        // Keys of the order columns' SL/TP entries (order id + suffix [+ level]): the ids the SL and TP tools (src/_/__.cs,
-        // 0.ScalperOrderTool.cs) give themselves, from the hidden tables (markers).
+        // Keys of the order columns' SL/TP entries (order id + suffix [+ level]): the ids the SL and TP tools (src/_/ScalperStopLossTool.cs,
+        // ScalperTakeProfitTool.cs) give themselves, from the hidden tables (markers).
         public static string Separator() => g.qf.넌냷();
         public static string StopLossKey() => Scalper.OnpaStrings.SLApproxPrice;
         public static string TakeProfitKey() => g.qf.낭낳();

@@ -1,5 +1,5 @@
 // The order-type flags SmartViewStrings.ResolveFlag maps to its order labels (absent from the repository): the order's type
-// id, as the order tools pass it (src/_/Orders.cs hands the labels an order's OrderTypeId); the core's limit, stop and stop
+// id, as the order tools pass it (src/_/ScalperOrderTool.cs hands the labels an order's OrderTypeId); the core's limit, stop and stop
 // limit type ids.
 using TradingPlatform.BusinessLayer;
 

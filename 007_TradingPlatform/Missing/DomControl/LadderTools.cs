@@ -1,23 +1,23 @@
-// Ladder trading objects (ladder20, issue 20): what src/_'s order, position and SL/TP tools (난냏 and its subclasses)
+// Ladder trading objects (ladder20, issue 20): what src/_'s order, position and SL/TP tools (VisibleObject and its subclasses)
 // stand on and the repository lacks, written from their calls. The order columns (TradingObjectsRendererBase) keep
 // them under the names the renderer gives them.
 global using 냤냹 = TradingPlatform.PresentationLayer.Renderers.Scalper.TradingObjectsRendererBase;
-global using 냤낳 = 냤.ScalperTakeProfitTool;
-global using VisibleObject = 난.난냏;
-global using VisibleObjectPaintingVariables = 너.너낺;
-global using VisibleObjectPaintingMode = 너.너남;
-global using IDraggableObject = 냣.냣냨;
-global using StopLossVisibleObject = 냤.냤냨;
+global using ScalperTakeProfitTool = 냤.ScalperTakeProfitTool;
+global using VisibleObject = 난.VisibleObject;
+global using VisibleObjectPaintingVariables = 너.VisibleObjectPaintingVariables;
+global using VisibleObjectPaintingMode = 너.VisibleObjectPaintingMode;
+global using IDraggableObject = 냣.IDraggableObject;
+global using StopLossVisibleObject = 냤.ScalperStopLossTool;
 global using TakeProfitVisibleObject = 냤.ScalperTakeProfitTool;
 // A click an SL/TP tool answers is on its trailing-stop box (an action, no pop-up).
-global using ActionButtonObject = 냤.냤냃;
+global using ActionButtonObject = 냤.ScalperSlTpToolBase;
 using System.Collections.Generic;
 using System.Drawing;
 
 namespace 너
 {
     /// <summary>How a tool is painted: in its own row, or as one half of a row it shares (no SL/TP buttons then).</summary>
-    internal enum 너남
+    internal enum VisibleObjectPaintingMode
     {
         Default,
         낒냶넏
@@ -28,7 +28,7 @@ namespace 냣
 {
     /// <summary>A tool that can be dragged: 낒() ends the drag (commits the dragged price, or puts the tool back);
     /// 낒(Point) follows the mouse over the tool's arrow.</summary>
-    internal interface 냣냨
+    internal interface IDraggableObject
     {
         void 낒();
 
@@ -39,31 +39,31 @@ namespace 냣
 namespace 넎
 {
     /// <summary>An order or position tool: its SL/TP buttons make the stop-loss (낰) and take-profit (냯) tools.</summary>
-    internal abstract class 넎넃 : SlTpToolItem, 냣.냣냨
+    internal abstract class ScalperTradingObjectToolBase : SlTpToolItem, 냣.IDraggableObject
     {
-        protected 넎넃(냤냹 owner) : base(owner)
+        protected ScalperTradingObjectToolBase(냤냹 owner) : base(owner)
         {
         }
 
-        protected abstract 난.난냏 낰();
+        protected abstract 난.VisibleObject 낰();
 
-        protected abstract 난.난냏 냯();
+        protected abstract 난.VisibleObject 냯();
 
-        protected override 난.난냏 SelectionStopLossMode() => 낰();
+        protected override 난.VisibleObject SelectionStopLossMode() => 낰();
 
-        protected override 난.난냏 SelectionTakeProfitMode() => 냯();
+        protected override 난.VisibleObject SelectionTakeProfitMode() => 냯();
 
         public virtual void 낒()
         {
         }
 
-        void 냣.냣냨.낒(Point location) => UpdateHoveredArrow(location);
+        void 냣.IDraggableObject.낒(Point location) => UpdateHoveredArrow(location);
     }
 
     /// <summary>Several tools of one kind at one price (낒넑냯: the tools).</summary>
-    internal abstract class 넎냔<T> : ToolItemGroup<T>, 냣.냣냨 where T : 냣.ScalperToolItem
+    internal abstract class ScalperToolGroupBase<T> : ToolItemGroup<T>, 냣.IDraggableObject where T : 냣.ScalperToolItem
     {
-        protected 넎냔(냤냹 owner) : base(owner)
+        protected ScalperToolGroupBase(냤냹 owner) : base(owner)
         {
         }
 
@@ -73,11 +73,11 @@ namespace 넎
         {
         }
 
-        void 냣.냣냨.낒(Point location) => UpdateHoveredArrow(location);
+        void 냣.IDraggableObject.낒(Point location) => UpdateHoveredArrow(location);
     }
 }
 
-/// <summary>Hidden string tables the SL tool (src/_/__.cs) reads: their data is absent, so each accessor returns a marker
+/// <summary>Hidden string tables the SL tool (src/_/ScalperStopLossTool.cs) reads: their data is absent, so each accessor returns a marker
 /// made from its own name.</summary>
 internal static class 넌
 {

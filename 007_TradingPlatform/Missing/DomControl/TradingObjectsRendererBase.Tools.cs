@@ -1,5 +1,5 @@
 // Ladder trading objects (ladder20, issue 20): the order columns (TradingObjectsRendererBase) under the hidden names
-// src/_'s order, position and SL/TP tools (난냏 and its subclasses) call their owner by: forwards to its readable members,
+// src/_'s order, position and SL/TP tools (VisibleObject and its subclasses) call their owner by: forwards to its readable members,
 // and the side colour sets the tools paint with (CustomScalper's ColumnColors: Color1/Color2 text and body of an order or
 // position, Color4/Color3 text and body of an SL/TP), from the theme.
 using System.Collections.Generic;
@@ -30,14 +30,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
         internal IComparer<Position> 냕() => GetPositionComparer();
 
-        internal void 낿(double price, 난.난냏 tool) => Add(price, tool);
+        internal void 낿(double price, 난.VisibleObject tool) => Add(price, tool);
 
-        internal bool 낒(double price, 난.난냏 tool) => Remove(price, tool);
+        internal bool 낒(double price, 난.VisibleObject tool) => Remove(price, tool);
 
         internal List<IOrder> 낿(List<IOrder> orders) => FilterOrders(orders);
 
         /// <summary>The tools of a row of several (a group of orders or positions); null for a single tool.</summary>
-        private static 난.난냏[] GroupItems(난.난냏 tool)
+        private static 난.VisibleObject[] GroupItems(난.VisibleObject tool)
             => tool is 냣.ScalperToolItem { Count: > 1 } group ? Enumerable.Range(0, group.Count).Select(group.GetItem).ToArray() : null;
 
         private static ColumnColors SideColors(Color side) => new()

@@ -10,7 +10,7 @@ namespace 냣
 	/// <summary>
 	/// Base for ladder markers: body fill, side colours, fitted info texts and an optional arrow.
 	/// </summary>
-	abstract class ScalperToolItem : 난.난냏
+	abstract class ScalperToolItem : 난.VisibleObject
 	{
 		protected const int ButtonWidth = 18;
 		protected const int ButtonHeight = 18;
@@ -59,7 +59,7 @@ namespace 냣
 			UpdateHoveredArrow(낒넎냦);
 		}
 
-		public override void 낿(Graphics gGraph, Rectangle bounds, 너.너낺 lineDrawing)
+		public override void 낿(Graphics gGraph, Rectangle bounds, 너.VisibleObjectPaintingVariables lineDrawing)
 		{
 			base.낿(gGraph, bounds, lineDrawing);
 
@@ -172,9 +172,9 @@ namespace 냣
 		}
 
 		public virtual void UpdateState() { }
-		public virtual void DrawItems(Graphics g, Rectangle b, int rowHeight, 너.너낺 d, Font e) { }
+		public virtual void DrawItems(Graphics g, Rectangle b, int rowHeight, 너.VisibleObjectPaintingVariables d, Font e) { }
 
-		public virtual 난.난냏 GetItem(int index)
+		public virtual 난.VisibleObject GetItem(int index)
 		{
 			return null;
 		}

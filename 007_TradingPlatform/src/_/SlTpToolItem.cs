@@ -15,8 +15,8 @@ namespace 넎
 		protected abstract bool AlreadyHasTp { get; }
 		protected abstract bool AlreadyHasSl { get; }
 
-		protected abstract 난.난냏 SelectionStopLossMode();
-		protected abstract 난.난냏 SelectionTakeProfitMode();
+		protected abstract 난.VisibleObject SelectionStopLossMode();
+		protected abstract 난.VisibleObject SelectionTakeProfitMode();
 
 		public SlTpToolItem(냤냹 renderer)
 			: base(renderer)
@@ -37,7 +37,7 @@ namespace 넎
 		/// Buttons are drawn only while hovering, with no line drawing in progress and no price
 		/// being dragged; the base body is drawn afterwards, on top.
 		/// </summary>
-		public override void 낿(Graphics g, Rectangle bounds, 너.너낺 lineDrawing)
+		public override void 낿(Graphics g, Rectangle bounds, 너.VisibleObjectPaintingVariables lineDrawing)
 		{
 			if (IsHover)
 			{
@@ -72,7 +72,7 @@ namespace 넎
 		/// A point counts as above or below only within one row height of the marker. Buy puts
 		/// take-profit above and stop-loss below; other sides swap them.
 		/// </summary>
-		public override 난.난냏 낿(System.Drawing.Point mouseLocation, Rectangle bounds)
+		public override 난.VisibleObject 낿(System.Drawing.Point mouseLocation, Rectangle bounds)
 		{
 			var isAbove = mouseLocation.Y < bounds.Top && bounds.Top - mouseLocation.Y < bounds.Height;
 			var isBelow = mouseLocation.Y >= bounds.Bottom && mouseLocation.Y - bounds.Bottom < bounds.Height;

@@ -5,13 +5,13 @@ using 냣;
 namespace 냣
 {
     /// <summary>
-    /// Splits a cell into halves: tools of type 냤.냤냞 go to the right half and all others to the
+    /// Splits a cell into halves: tools of type 냤.ScalperPositionTool go to the right half and all others to the
     /// left, so the two kinds show side by side.
     /// </summary>
-    internal class 냣넆 : 난.난냏
+    internal class 냣넆 : 난.VisibleObject
     {
-        private 난.난냏 leftTool;
-        private 난.난냏 rightTool;
+        private 난.VisibleObject leftTool;
+        private 난.VisibleObject rightTool;
 
         /// <summary>
         /// Hover spreads to both children so they highlight together.
@@ -38,7 +38,7 @@ namespace 냣
         {
         }
 
-        public override void 낿(Graphics gr, Rectangle bounds, 너.너낺 options)
+        public override void 낿(Graphics gr, Rectangle bounds, 너.VisibleObjectPaintingVariables options)
         {
             base.낿(gr, bounds, options);
 
@@ -48,16 +48,16 @@ namespace 냣
             // 100 gives a left half at 0–50 and a right half at 52–102.
             var rightBounds = new Rectangle(bounds.X + halfWidth + 2, bounds.Y, halfWidth, bounds.Height);
 
-            var childOptions = new 너.너낺() { 낒냶냧 = 너.너남.낒냶넏 };
+            var childOptions = new 너.VisibleObjectPaintingVariables() { 낒냶냧 = 너.VisibleObjectPaintingMode.낒냶넏 };
 
             leftTool.낿(gr, leftBounds, childOptions);
             rightTool.낿(gr, rightBounds, childOptions);
             
         }
 
-        public override 난.난냏 낿(난.난냏 tool)
+        public override 난.VisibleObject 낿(난.VisibleObject tool)
         {
-            if (tool is 냤.냤냞)
+            if (tool is 냤.ScalperPositionTool)
             {
                 if (rightTool == null)
                     rightTool = tool;
@@ -74,7 +74,7 @@ namespace 냣
                 // If merging returned null, the left side is replaced by a new group tool before
                 // the tool is added again.
                 if (leftTool == null)
-                    leftTool = new 너.너냘(낒넎냒);
+                    leftTool = new 너.ScalperOrderGroupTool(낒넎냒);
 
                 leftTool.낿(tool);
             }
@@ -82,9 +82,9 @@ namespace 냣
             return this;
         }
 
-        public override 난.난냏 낒(난.난냏 tool)
+        public override 난.VisibleObject 낒(난.VisibleObject tool)
         {
-            if (tool is 냤.냤냞)
+            if (tool is 냤.ScalperPositionTool)
             {
                 rightTool = rightTool.낒(tool);
             }
@@ -103,12 +103,12 @@ namespace 냣
             return this;
         }
 
-        public override 난.난냏 낿(System.Drawing.Point location, int width)
+        public override 난.VisibleObject 낿(System.Drawing.Point location, int width)
         {
             // Hit widths are half the width minus the 2-pixel gap, matching the layout used for
             // drawing.
             int halfWidth = width/2 - 2;
-            난.난냏 result = leftTool.낿(location, halfWidth);
+            난.VisibleObject result = leftTool.낿(location, halfWidth);
 
             if( result != null)
                 return result;
@@ -129,7 +129,7 @@ namespace 냣
             return true;
         }
 
-        public override 난.난냏 낿(System.Drawing.Point location, Rectangle bounds)
+        public override 난.VisibleObject 낿(System.Drawing.Point location, Rectangle bounds)
         {
             int halfWidth = bounds.Width/2 - 2;
             // Points left of the split belong to the left tool; every other point, including the

@@ -40,7 +40,7 @@ namespace 넎
 			OnThemeChanged();
 		}
 
-		public override void DrawItems(Graphics p, Rectangle bounds, int rowHeight, 너.너낺 e, Font y)
+		public override void DrawItems(Graphics p, Rectangle bounds, int rowHeight, 너.VisibleObjectPaintingVariables e, Font y)
 		{
 			int iTop = bounds.Top;
 			foreach (var toolData in items)
@@ -74,7 +74,7 @@ namespace 넎
 		/// Adding a different kind of marker builds a combined group of the new marker plus all
 		/// members. A duplicate, by reference or by Id, is ignored.
 		/// </summary>
-		public override 난.난냏 낿(난.난냏 tool)
+		public override 난.VisibleObject 낿(난.VisibleObject tool)
 		{
 			if (tool is not T1 item)
 			{
@@ -98,7 +98,7 @@ namespace 넎
 		/// Removing down to one member dissolves the group and returns that member; with no members
 		/// left it returns null.
 		/// </summary>
-		public override 난.난냏 낒(난.난냏 tool)
+		public override 난.VisibleObject 낒(난.VisibleObject tool)
 		{
 			if (tool is T1 part)
 			{
@@ -120,7 +120,7 @@ namespace 넎
 			return null;
 		}
 
-		public override 난.난냏 낿(System.Drawing.Point mouseLocation, int rowHeight)
+		public override 난.VisibleObject 낿(System.Drawing.Point mouseLocation, int rowHeight)
 		{
 			if (ArrowRect.Contains(mouseLocation))
 			{
@@ -133,7 +133,7 @@ namespace 넎
 		/// <summary>
 		/// Throws for an index outside the member list.
 		/// </summary>
-		public override 난.난냏 GetItem(int index)
+		public override 난.VisibleObject GetItem(int index)
 		{
 			return items[index];
 		}

@@ -5,7 +5,7 @@ namespace 냤
 	/// <summary>
 	/// Marker whose id comes only from its order, so an order must be set before Id is read.
 	/// </summary>
-	internal class 냤냺 : 냤냃
+	internal class 냤냺 : ScalperSlTpToolBase
 	{
 		public const string 낒낔냟 = "STL";
 

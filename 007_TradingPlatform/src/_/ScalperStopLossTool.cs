@@ -25,7 +25,7 @@ using System.Linq;
 using System.Threading.Tasks;
 
 
-internal class 냤냨 : 냤냃
+internal class ScalperStopLossTool : ScalperSlTpToolBase
 {
 	public override double ValidPrice
 	{
@@ -189,7 +189,7 @@ internal class 냤냨 : 냤냃
 		}
 	}
 
-	public 냤냨(IOrder order, ITradingObject tradingObject, 냤냹 parent, int holderIndex = 0 ) : base(order,tradingObject,parent, holderIndex)
+	public ScalperStopLossTool(IOrder order, ITradingObject tradingObject, 냤냹 parent, int holderIndex = 0 ) : base(order,tradingObject,parent, holderIndex)
 	{
 
 		낒냁냁 = OnpaStrings.SLApproxPrice;
@@ -377,7 +377,7 @@ internal class 냤냨 : 냤냃
 		}
 	}
 
-	public override 난.난냏 낿(Point location, int value)
+	public override 난.VisibleObject 낿(Point location, int value)
 	{
 		if (!낒넎냒.IsMouseTraidingOn)
 		{

@@ -11,7 +11,7 @@ namespace 냤
 	/// Base for the linked stop-loss and take-profit markers of a parent order or position; such a
 	/// marker never carries its own SL or TP.
 	/// </summary>
-	internal abstract class 냤냃 : 냤냀
+	internal abstract class ScalperSlTpToolBase : ScalperOrderTool
 	{
 		private int sltpHolderIndex;
 
@@ -253,7 +253,7 @@ namespace 냤
 
 		public override double OrderQty => ((base.낒낻냝 as IOrder) ?? ParentOrder)?.RemainingQuantity ?? 0.0;
 
-		public 냤냃(IOrder order, ITradingObject parent, 냤냹 owner, int holderIndex = 0)
+		public ScalperSlTpToolBase(IOrder order, ITradingObject parent, 냤냹 owner, int holderIndex = 0)
 			: base(order, owner)
 		{
 			ParentOrderPositionBase = parent;
@@ -277,7 +277,7 @@ namespace 냤
 				num -= ArrowRect.Width;
 			}
 			textBounds = new Rectangle(left, rectangle.Y, Math.Max(0, num), rectangle.Height);
-			((냣.냣냨)this).낒(낒넎냦);
+			((냣.IDraggableObject)this).낒(낒넎냦);
 		}
 
 		protected override void DrawArrow(Graphics graphics)

@@ -10,7 +10,7 @@ namespace 냤
     /// <summary>
     /// Chart tool for one open position. Profit shown is net when available, otherwise gross.
     /// </summary>
-    internal class 냤냞 : 넎.넎넃
+    internal class ScalperPositionTool : 넎.ScalperTradingObjectToolBase
     {
         public TradingPlatform.BusinessLayer.Position 낒낻냁;
         public override string Id => this.낒낻냁.Id;
@@ -105,23 +105,23 @@ namespace 냤
 
         protected override bool AlreadyHasSl => this.낒낻냁?.StopLoss != null;
 
-        public 냤냞(TradingPlatform.BusinessLayer.Position position, 냤냹 owner)
+        public ScalperPositionTool(TradingPlatform.BusinessLayer.Position position, 냤냹 owner)
             : base(owner)
         {
             this.낒낻냁 = position;
             this.OnThemeChanged();
         }
 
-        public override 난.난냏 낿(난.난냏 other)
+        public override 난.VisibleObject 낿(난.VisibleObject other)
         {
-            if (other is 냤냀)
+            if (other is ScalperOrderTool)
             {
                 var mixedGroup = new 냣.냣넆(this.낒넎냒);
                 mixedGroup.낿(other);
                 mixedGroup.낿(this);
                 return mixedGroup;
             }
-            if (other is 냤냞 otherPosition)
+            if (other is ScalperPositionTool otherPosition)
             {
                 // Two tools for the same position collapse to the other one instead of making a
                 // group.
@@ -129,9 +129,9 @@ namespace 냤
                 {
                     return other;
                 }
-                var positionGroup = new 너.너날(this.낒넎냒);
-                ((난.난냏)positionGroup).낿(other);
-                ((난.난냏)positionGroup).낿(this);
+                var positionGroup = new 너.ScalperPositionGroupTool(this.낒넎냒);
+                ((난.VisibleObject)positionGroup).낿(other);
+                ((난.VisibleObject)positionGroup).낿(this);
                 return positionGroup;
             }
             return base.낿(other);
@@ -154,12 +154,12 @@ namespace 냤
             TradingPlatform.PresentationLayer.Plugins.Application.Instance.SendCommand(command);
         }
 
-        protected override 난.난냏 낰()
+        protected override 난.VisibleObject 낰()
         {
             // Unlike orders, this always uses the linked owner, which is assumed to be non-null.
             // The fake tool here mirrors the linked tool.
-            var linkedTool = new 냤냨(null, this.낒낻냁, this.낒넎냒.낒냩난);
-            var fakeTool = new 냤냨(null, this.낒낻냁, this.낒넎냒)
+            var linkedTool = new ScalperStopLossTool(null, this.낒낻냁, this.낒넎냒.낒냩난);
+            var fakeTool = new ScalperStopLossTool(null, this.낒낻냁, this.낒넎냒)
             {
                 Fake = true
             };
@@ -169,10 +169,10 @@ namespace 냤
             return fakeTool;
         }
 
-        protected override 난.난냏 냯()
+        protected override 난.VisibleObject 냯()
         {
-            var linkedTool = new 냤낳(null, this.낒낻냁, this.낒넎냒.낒냩난);
-            var fakeTool = new 냤낳(null, this.낒낻냁, this.낒넎냒)
+            var linkedTool = new ScalperTakeProfitTool(null, this.낒낻냁, this.낒넎냒.낒냩난);
+            var fakeTool = new ScalperTakeProfitTool(null, this.낒낻냁, this.낒넎냒)
             {
                 Fake = true
             };

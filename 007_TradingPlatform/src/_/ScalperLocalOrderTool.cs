@@ -11,7 +11,7 @@ namespace 냤
     /// <summary>
     /// Order marker for options orders, with an extra label drawn in the theme's warning color.
     /// </summary>
-    internal sealed class 냤넊 : 냤냀
+    internal sealed class ScalperLocalOrderTool : ScalperOrderTool
     {
         private Brush warningBrush;
 
@@ -34,7 +34,7 @@ namespace 냤
             }
         }
 
-        public 냤넊(IOrder order, 냤냹 context) : base(order, context)
+        public ScalperLocalOrderTool(IOrder order, 냤냹 context) : base(order, context)
         {
         }
 

@@ -17,7 +17,7 @@ namespace 너
     /// Groups several order markers at one price: it totals their quantity, shows the best queue
     /// position and cancels them together.
     /// </summary>
-    internal sealed class 너냘 : 넎.넎냔<냤.냤냀>
+    internal sealed class ScalperOrderGroupTool : 넎.ScalperToolGroupBase<냤.ScalperOrderTool>
     {
         /// <summary>
         /// Closing is allowed only when every child allows it.
@@ -62,8 +62,8 @@ namespace 너
 
                     var orderTool = tool;
 
-                    // Only limit orders have a queue position. Tools of type 냤.냤냃 are skipped.
-                    if (tool is 냤.냤냃 || orderTool.낒낻냝.OrderType.Behavior != OrderTypeBehavior.Limit)
+                    // Only limit orders have a queue position. Tools of type 냤.ScalperSlTpToolBase are skipped.
+                    if (tool is 냤.ScalperSlTpToolBase || orderTool.낒낻냝.OrderType.Behavior != OrderTypeBehavior.Limit)
                         continue;
 
                     var queueVolume = orderTool.너();
@@ -118,7 +118,7 @@ namespace 너
             }
         }
 
-        public 너냘(냤냹 context) : base(context)
+        public ScalperOrderGroupTool(냤냹 context) : base(context)
         {
         }
 
@@ -152,7 +152,7 @@ namespace 너
             }
         }
 
-        public IEnumerable<난냏> 낭() => 낒넑냯.Where(a => !a.낒넎냔.Any()).ToArray();
+        public IEnumerable<VisibleObject> 낭() => 낒넑냯.Where(a => !a.낒넎냔.Any()).ToArray();
 
         private void ConfirmCancel(List<IOrder> orders)
         {

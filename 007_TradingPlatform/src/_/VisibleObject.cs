@@ -12,7 +12,7 @@ namespace 난
 	/// Base for ladder markers. Each marker keeps two sets of linked markers; hover state spreads
 	/// through the first set.
 	/// </summary>
-	internal abstract class 난냏 : IThemeChanged, IDisposable
+	internal abstract class VisibleObject : IThemeChanged, IDisposable
 	{
 		protected const string 낒넎냠 = "ConfirmOrderPlacement";
 
@@ -38,9 +38,9 @@ namespace 난
 
 		private bool fake;
 
-		public readonly ICollection<난냏> 낒넎넃;
+		public readonly ICollection<VisibleObject> 낒넎넃;
 
-		public readonly ICollection<난냏> 낒넎냔;
+		public readonly ICollection<VisibleObject> 낒넎냔;
 
 		protected Point 낒넎냦;
 
@@ -67,7 +67,7 @@ namespace 난
 				if (isHover != value)
 				{
 					isHover = value;
-					foreach (난냏 item in 낒넎넃)
+					foreach (VisibleObject item in 낒넎넃)
 					{
 						item.IsHover = isHover;
 					}
@@ -129,20 +129,20 @@ namespace 난
 
 		public virtual double ValidPrice => double.NaN;
 
-		public 난냏(냤냹 owner)
+		public VisibleObject(냤냹 owner)
 		{
 			낒넎냒 = owner;
 			CurrentDraggedPrice = double.NaN;
 			ParentDraggedPrice = double.NaN;
-			낒넎넃 = new HashSet<난냏>();
-			낒넎냔 = new HashSet<난냏>();
+			낒넎넃 = new HashSet<VisibleObject>();
+			낒넎냔 = new HashSet<VisibleObject>();
 		}
 
 		protected virtual void 낿(Rectangle bounds)
 		{
 		}
 
-		public virtual void 낿(Graphics graphics, Rectangle bounds, 너.너낺 context)
+		public virtual void 낿(Graphics graphics, Rectangle bounds, 너.VisibleObjectPaintingVariables context)
 		{
 			this.낿(bounds);
 		}
@@ -169,12 +169,12 @@ namespace 난
 			낒넎냃 = new SolidBrush(baseColor);
 		}
 
-		public virtual 난냏 낿(난냏 tool)
+		public virtual VisibleObject 낿(VisibleObject tool)
 		{
 			return tool;
 		}
 
-		public virtual 난냏 낒(난냏 tool)
+		public virtual VisibleObject 낒(VisibleObject tool)
 		{
 			// Returns null when the other marker has the same id, meaning the two stand for the
 			// same thing.
@@ -190,12 +190,12 @@ namespace 난
 		/// type and any other order gets another. An order that belongs to a position but has no
 		/// parent here gives null.
 		/// </summary>
-		public static 난냏 낿(ITradingObject tradingObject, ITradingObject parent, 냤냹 owner)
+		public static VisibleObject 낿(ITradingObject tradingObject, ITradingObject parent, 냤냹 owner)
 		{
-			난냏 result = null;
+			VisibleObject result = null;
 			if (tradingObject is Position)
 			{
-				result = new 냤냞(tradingObject as Position, owner);
+				result = new ScalperPositionTool(tradingObject as Position, owner);
 			}
 			else if (tradingObject is IOrder order)
 			{
@@ -203,13 +203,13 @@ namespace 난
 				{
 					if (order.OrderType.Behavior == OrderTypeBehavior.Limit)
 					{
-						return new 냤낳(order, parent, owner, 0);
+						return new ScalperTakeProfitTool(order, parent, owner, 0);
 					}
-					return new 냤냨(order, parent, owner, 0);
+					return new ScalperStopLossTool(order, parent, owner, 0);
 				}
 				if (string.IsNullOrEmpty(order.PositionId))
 				{
-					result = (order is LocalOrder) ? new 냤넊(order, owner) : new 냤냀(order, owner);
+					result = (order is LocalOrder) ? new ScalperLocalOrderTool(order, owner) : new ScalperOrderTool(order, owner);
 				}
 			}
 			return result;
@@ -223,7 +223,7 @@ namespace 난
 		{
 		}
 
-		public virtual 난냏 낿(Point point, int index)
+		public virtual VisibleObject 낿(Point point, int index)
 		{
 			return null;
 		}
@@ -234,7 +234,7 @@ namespace 난
 			return false;
 		}
 
-		public virtual 난냏 낿(Point point, Rectangle bounds)
+		public virtual VisibleObject 낿(Point point, Rectangle bounds)
 		{
 			if (!bounds.Contains(point))
 			{
@@ -260,14 +260,14 @@ namespace 난
 		{
 			if (낒넎넃 != null)
 			{
-				foreach (난냏 item in 낒넎넃)
+				foreach (VisibleObject item in 낒넎넃)
 				{
 					item.낒넎넃.Remove(this);
 				}
 			}
 			if (낒넎냔 != null)
 			{
-				foreach (난냏 item2 in 낒넎냔)
+				foreach (VisibleObject item2 in 낒넎냔)
 				{
 					item2.낒넎냔.Remove(this);
 				}

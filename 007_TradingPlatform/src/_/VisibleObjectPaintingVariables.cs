@@ -3,8 +3,8 @@ namespace 너
     /// <summary>
     /// Carries drawing context to a marker's render call.
     /// </summary>
-    internal class 너낺
+    internal class VisibleObjectPaintingVariables
     {
-        public 너남 낒냶냧;
+        public VisibleObjectPaintingMode 낒냶냧;
     }
 }

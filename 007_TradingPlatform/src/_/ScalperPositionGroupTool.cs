@@ -15,7 +15,7 @@ namespace 너
     /// Group of position tools. It shows the combined profit and can close every position after one
     /// confirmation.
     /// </summary>
-    internal class 너날 : 넎.넎냔<냤.냤냞>
+    internal class ScalperPositionGroupTool : 넎.ScalperToolGroupBase<냤.ScalperPositionTool>
     {
         protected override IEnumerable<TextComponent> ToolInfoText
         {
@@ -58,7 +58,7 @@ namespace 너
             get
             {
                 var allowed = true;
-                foreach (냤.냤냞 positionTool in this.낒넑냯)
+                foreach (냤.ScalperPositionTool positionTool in this.낒넑냯)
                 {
                     // The group can be closed only when every member can be closed. An empty group
                     // counts as allowed.
@@ -68,7 +68,7 @@ namespace 너
             }
         }
 
-        public 너날(냤냹 owner)
+        public ScalperPositionGroupTool(냤냹 owner)
             : base(owner)
         {
         }

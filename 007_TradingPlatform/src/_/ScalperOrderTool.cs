@@ -17,7 +17,7 @@ namespace 냤
     /// from the wrapped order, and every action goes through a confirmation before anything is
     /// sent.
     /// </summary>
-    internal class 냤냀 : 넎.넎넃
+    internal class ScalperOrderTool : 넎.ScalperTradingObjectToolBase
     {
         public TradingPlatform.BusinessLayer.IOrder 낒낻냝;
         protected TradingPlatform.BusinessLayer.OrderRequestParameters 낒낻냜;
@@ -102,7 +102,7 @@ namespace 냤
             }
         }
 
-        public 냤냀(TradingPlatform.BusinessLayer.IOrder order, 냤냹 owner)
+        public ScalperOrderTool(TradingPlatform.BusinessLayer.IOrder order, 냤냹 owner)
             : base(owner)
         {
             this.낒낻냝 = order;
@@ -207,23 +207,23 @@ namespace 냤
 
         protected override bool AlreadyHasSl => this.낒낻냝.StopLoss != null;
 
-        public override 난.난냏 낿(난.난냏 other)
+        public override 난.VisibleObject 낿(난.VisibleObject other)
         {
             // Merging two order tools with the same Id returns the other one instead of grouping
             // an order with itself. A position merged with an order makes a mixed group.
-            if (other is 냤냀)
+            if (other is ScalperOrderTool)
             {
                 if (this.Id == other.Id)
                 {
                     return other;
                 }
-                var orderGroup = new global::너.너냘(this.낒넎냒);
-                ((난.난냏)orderGroup).낿(other);
-                ((난.난냏)orderGroup).낿(this);
+                var orderGroup = new global::너.ScalperOrderGroupTool(this.낒넎냒);
+                ((난.VisibleObject)orderGroup).낿(other);
+                ((난.VisibleObject)orderGroup).낿(this);
                 orderGroup.OnThemeChanged();
                 return orderGroup;
             }
-            if (other is 냤냞)
+            if (other is ScalperPositionTool)
             {
                 var mixedGroup = new 냣.냣넆(this.낒넎냒);
                 mixedGroup.낿(other);
@@ -248,10 +248,10 @@ namespace 냤
             if (double.IsNaN(draggedPrice))
             {
                 this.낒넎냒.낿(this.ValidPrice, this);
-                foreach (난.난냏 child in this.낒넎냔)
+                foreach (난.VisibleObject child in this.낒넎냔)
                 {
                     child.CurrentDraggedPrice = double.NaN;
-                    ((냣.냣냨)child).낒();
+                    ((냣.IDraggableObject)child).낒();
                 }
                 return;
             }
@@ -259,7 +259,7 @@ namespace 냤
             // SL/TP edits disabled.
             this.PendingModify = true;
             this.낒넎냒.낿(draggedPrice, this);
-            foreach (난.난냏 child in this.낒넎냔)
+            foreach (난.VisibleObject child in this.낒넎냔)
             {
                 (this.낒넎냒.낒냩난 ?? this.낒넎냒).낿(child.CurrentDraggedPrice, child);
             }
@@ -279,12 +279,12 @@ namespace 냤
                     this.PendingModify = false;
                 }
                 this.CurrentDraggedPrice = double.NaN;
-                foreach (난.난냏 child in this.낒넎냔)
+                foreach (난.VisibleObject child in this.낒넎냔)
                 {
                     (this.낒넎냒.낒냩난 ?? this.낒넎냒).낒(child.CurrentDraggedPrice, child);
                     child.CurrentDraggedPrice = double.NaN;
                     child.ParentDraggedPrice = double.NaN;
-                    ((냣.냣냨)child).낒();
+                    ((냣.IDraggableObject)child).낒();
                 }
             };
             Action confirmoptAction = null;
@@ -408,14 +408,14 @@ namespace 냤
             TradingPlatform.PresentationLayer.Plugins.Application.Instance.SendCommand(command);
         }
 
-        protected override 난.난냏 낰()
+        protected override 난.VisibleObject 낰()
         {
             // With no linked owner, the SL tool attaches straight to this order. With one, a fake
             // tool on this owner mirrors a real tool on the linked owner, which is the one that
             // refers back to this order.
             if (this.낒넎냒.낒냩난 == null)
             {
-                return new 냤냨(null, this.낒낻냝, this.낒넎냒)
+                return new ScalperStopLossTool(null, this.낒낻냝, this.낒넎냒)
                 {
                     낒넎넃 =
                     {
@@ -423,8 +423,8 @@ namespace 냤
                     }
                 };
             }
-            var linkedTool = new 냤냨(null, this.낒낻냝, this.낒넎냒.낒냩난);
-            var fakeTool = new 냤냨(null, this.낒낻냝, this.낒넎냒)
+            var linkedTool = new ScalperStopLossTool(null, this.낒낻냝, this.낒넎냒.낒냩난);
+            var fakeTool = new ScalperStopLossTool(null, this.낒낻냝, this.낒넎냒)
             {
                 Fake = true
             };
@@ -434,11 +434,11 @@ namespace 냤
             return fakeTool;
         }
 
-        protected override 난.난냏 냯()
+        protected override 난.VisibleObject 냯()
         {
             if (this.낒넎냒.낒냩난 == null)
             {
-                return new 냤낳(null, this.낒낻냝, this.낒넎냒)
+                return new ScalperTakeProfitTool(null, this.낒낻냝, this.낒넎냒)
                 {
                     낒넎넃 =
                     {
@@ -446,8 +446,8 @@ namespace 냤
                     }
                 };
             }
-            var linkedTool = new 냤낳(null, this.낒낻냝, this.낒넎냒.낒냩난);
-            var fakeTool = new 냤낳(null, this.낒낻냝, this.낒넎냒)
+            var linkedTool = new ScalperTakeProfitTool(null, this.낒낻냝, this.낒넎냒.낒냩난);
+            var fakeTool = new ScalperTakeProfitTool(null, this.낒낻냝, this.낒넎냒)
             {
                 Fake = true
             };

@@ -9,7 +9,7 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper;
 
 namespace 냤;
 
-internal class ScalperTakeProfitTool : 냤냃
+internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 {
 	public override double ValidPrice
 	{
