@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-// The chart's trading overlay (007's order tool 넎낹, its controller OrderTradingObjectControl and the SL/TP tool,
+// The chart's trading overlay (007's order tool OrderTradingToolView, its controller OrderTradingObjectControl and the SL/TP tool,
 // h/charttrading): the operations it asks about on a working order, and the order/position it asks them for.
 public partial class TradingOperation
 {

@@ -103,7 +103,7 @@ public class ChartTradingTestVendor : Vendor
     }
 }
 
-// The chart's trading overlay (007's order tool 넎낹, its controller, the SL/TP tool SlTpTradingTool) on the chart panel's
+// The chart's trading overlay (007's order tool OrderTradingToolView, its controller, the SL/TP tool SlTpTradingTool) on the chart panel's
 // chart (headless, opened as the host opens it) with a test vendor's symbol and account.
 public class ChartTradingToolsTests
 {
@@ -163,7 +163,7 @@ public class ChartTradingToolsTests
         string id = vendor.WorkingOrder("CTO1", Side.Buy, 99.5);
 
         var tool = Tool(chart, id);
-        Assert.Equal("넎낹", tool?.GetType().Name);
+        Assert.Equal("OrderTradingToolView", tool?.GetType().Name);
         Assert.Equal(99.5, tool.Price);
         Draw(chart).Dispose();
         // its plate (glyph, description, quantity, close button) is laid out on the order's row

@@ -1,7 +1,7 @@
 // Chart trading overlay (h/charttrading, wave 4): the trading-tools renderer names the overlay's views and the order
-// style by their readable names; the repository holds them as the obfuscated order tool 넎.넎낹 (src/_/_.5.cs), the
+// style by their readable names; the repository holds them as the obfuscated order tool 넎.OrderTradingToolView (src/_/OrderTradingToolView.cs), the
 // SL/TP tool OrderTools.SlTpTradingTool (src/OrderTools) and the order tool style 냣.OrderTradingToolStyle (src/_).
-global using OrderTradingToolView = 넎.넎낹;
+global using OrderTradingToolView = 넎.OrderTradingToolView;
 global using BracketTradingToolView = OrderTools.SlTpTradingTool;
 global using OrderTradeStyle = 냣.OrderTradingToolStyle;
 // the SL/TP tool's name for the answer of a rules check

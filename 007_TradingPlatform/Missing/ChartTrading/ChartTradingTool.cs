@@ -1,7 +1,7 @@
 // Chart trading overlay (h/mobpos20, issue 20): the position view is the repository's Mobile/…/TradingTools/Position.cs
 // (its class renamed PositionTradingToolView, the renderer's name for it; a global alias reaches it from the renderer's
 // namespace; the written view deleted). Its absent base ChartTradingTool is the
-// built order tool 넎.넎낹 under the names this generation of the tool calls; its StyleSettings is the P&L plate style
+// built order tool 넎.OrderTradingToolView under the names this generation of the tool calls; its StyleSettings is the P&L plate style
 // and its TradingObjectController the repository's PositionTradingControl. The four Mobile.Chart namespaces it imports
 // hold nothing else it uses.
 global using PositionTradingToolView = TradingPlatform.PresentationLayer.Mobile.Chart.Tools.Model.Chart.TradingTools.PositionTradingToolView;
@@ -38,7 +38,7 @@ namespace TradingPlatform.PresentationLayer.Mobile.Chart.Tools.Model.Chart.Tradi
 
 namespace TradingPlatform.PresentationLayer.Mobile.Chart.Renderers.Chart
 {
-    internal abstract class ChartTradingTool : 넎.넎낹
+    internal abstract class ChartTradingTool : 넎.OrderTradingToolView
     {
         private bool pressed;
 

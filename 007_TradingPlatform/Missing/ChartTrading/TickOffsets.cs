@@ -1,4 +1,4 @@
-// Chart trading overlay (h/charttrading, wave 4): 너.너냼, the tick-offset helper the order tool 넎낹 and its controller
+// Chart trading overlay (h/charttrading, wave 4): 너.너냼, the tick-offset helper the order tool OrderTradingToolView and its controller
 // (OrderTradingObjectControl) call and no file defines; written from their calls: 낒 counts the ticks between a price
 // and that price moved by a difference (a count, its sign left to the caller), 낿 moves a price by a signed number of
 // ticks; both through the symbol's own tick arithmetic (variable ticks included).

@@ -4,7 +4,7 @@ using TradingPlatform.BusinessLayer;
 
 namespace 넎
 {
-    partial class 넎낹
+    partial class OrderTradingToolView
     {
         /// <summary>The working order the tool shows (the renderer's name for <c>order</c>).</summary>
         public IOrder Order => order;
@@ -42,7 +42,7 @@ namespace OrderTools
 
         /// <summary>The drag state this generation reads: where the press was (<c>OrderY</c>, the movement's last y) and
         /// whether a drag is running (<c>BeforeAccountData</c>: the tool's own move, which an order update from the
-        /// account must not cancel; the order tool 넎낹 tests the same <c>movement.IsMoving</c> there).</summary>
+        /// account must not cancel; the order tool OrderTradingToolView tests the same <c>movement.IsMoving</c> there).</summary>
         private DrawStateView drawState => new DrawStateView(movement);
 
         private readonly struct DrawStateView

@@ -1,21 +1,21 @@
-// The price-targets drawing's measurements are src/_/_.4.cs (너냲 with its line layout 너넂); PriceTargetsToolView names
+// The price-targets drawing's measurements are src/_/PriceTargetsView.cs (PriceTargetsView with its line layout Coordinates); PriceTargetsToolView names
 // them PriceTargetsView/Coordinates and calls them by readable names (forwarded below). Their area 너냛 is absent:
-// written from 너냲's calls and the view's reads.
-global using PriceTargetsView = 너.너냲;
-global using Coordinates = 너.너넂;
+// written from PriceTargetsView's calls and the view's reads.
+global using PriceTargetsView = 너.PriceTargetsView;
+global using Coordinates = 너.Coordinates;
 using System;
 using System.Drawing;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace 너
 {
-    partial class 너냲
+    partial class PriceTargetsView
     {
         public bool IsInitialized() => 낿();
 
         public void Initialize(ChartWindow window, ChartRendererDrawingAdvancedParams param) => 낿(window, param);
 
-        public void Update(너넂 coordinates) => 낿(coordinates);
+        public void Update(Coordinates coordinates) => 낿(coordinates);
 
         public string LabelUpperText => 낒낣냳;
 

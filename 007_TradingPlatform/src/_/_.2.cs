@@ -401,7 +401,7 @@ namespace 냣
                 // This is the pointer's offset from the column's original right edge. For example,
                 // Right=200, Width=80 and the mouse at 230 give +30, so the new width is 110.
                 var newWidth = x - resizeStartRight;
-                activeColumn.RaiseResizeRequested(new 너.너낚(activeColumn, resizeStartWidth + newWidth));
+                activeColumn.RaiseResizeRequested(new 너.ResizeResult(activeColumn, resizeStartWidth + newWidth));
 
                 return true;
             }

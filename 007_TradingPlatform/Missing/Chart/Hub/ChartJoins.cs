@@ -1,6 +1,6 @@
 // Chart centre (h/charta): names the chart files use for classes the repository holds under other (obfuscated)
-// names: the info line's measuring renderer is 냣.냣내 (src/_/__.9.cs: mouse-down/current positions, 냯 to measure,
+// names: the info line's measuring renderer is 냣.InfoLineRenderer (src/_/InfoLineRenderer.cs: mouse-down/current positions, 냯 to measure,
 // 낿 to draw, built with the order parameters it may be null for).
-global using InfoLineRenderer = 냣.냣내;
+global using InfoLineRenderer = 냣.InfoLineRenderer;
 // The chart's renderers compare the native mouse event's button with MouseButtons.Left/Right: the native buttons.
 global using MouseButtons = TradingPlatform.BusinessLayer.Native.NativeMouseButtons;

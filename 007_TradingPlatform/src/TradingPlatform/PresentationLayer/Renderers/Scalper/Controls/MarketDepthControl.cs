@@ -462,7 +462,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Applies a new width requested for a column.
     /// </summary>
-    private void OnColumnResizing(너낚 a)
+    private void OnColumnResizing(ResizeResult a)
     {
         ResizeColumn(a.Column, a.NewWidth);
     }

@@ -6,7 +6,7 @@ namespace 너
     /// Event data for a column resize: the column being resized and the width it is taking. Both
     /// values are fixed at construction.
     /// </summary>
-    internal class 너낚 : EventArgs
+    internal class ResizeResult : EventArgs
     {
         private DOMColumns.DOMColumnBase column;
 
@@ -38,7 +38,7 @@ namespace 너
             }
         }
 
-        public 너낚(DOMColumns.DOMColumnBase ladderView, int newWidth)
+        public ResizeResult(DOMColumns.DOMColumnBase ladderView, int newWidth)
         {
             Column = ladderView;
             NewWidth = newWidth;

@@ -11,7 +11,7 @@ using TradingPlatform.PresentationLayer.Renderers.LadderView;
 
 namespace 냣
 {
-    internal class 냣내 : ChartBaseRenderer
+    internal class InfoLineRenderer : ChartBaseRenderer
     {
         #region settings
 
@@ -177,7 +177,7 @@ namespace 냣
             set => activationMouseButton = value;
         }
 
-        public 냣내(IGetOrderParameters a)
+        public InfoLineRenderer(IGetOrderParameters a)
         {
             // The default risk is 1 percent of the balance.
             maxRiskAmount = 1d;

@@ -15,7 +15,7 @@ namespace 너
     /// Builds the price-target measurements from three screen lines: entry in the middle, upper and
     /// lower levels above and below, and the text of the three labels.
     /// </summary>
-    partial class 너냲
+    partial class PriceTargetsView
     {
         private const string RiskRewardTitle = "Risk/Reward";
 
@@ -31,7 +31,7 @@ namespace 너
         /// This field is assigned once in the constructor and never read in this class. Callers
         /// pass the line layout to the method that takes it as an argument.
         /// </summary>
-        private 너넂 lines = null;
+        private Coordinates lines = null;
 
         private ChartWindow chartWindow = null;
 
@@ -71,11 +71,11 @@ namespace 너
             }
         }
 
-        public 너냲(PriceTargetsDataCacheTool priceTargetsTool)
+        public PriceTargetsView(PriceTargetsDataCacheTool priceTargetsTool)
         {
             UpArea = new 너냛();
             DownArea = new 너냛();
-            lines = new 너넂();
+            lines = new Coordinates();
             tool = priceTargetsTool;
         }
 
@@ -83,7 +83,7 @@ namespace 너
         /// The chart window and drawing params must be set through the two-argument overload first.
         /// Otherwise the first PointsConverter or Series access throws.
         /// </summary>
-        internal void 낿(너넂 targetLines)
+        internal void 낿(Coordinates targetLines)
         {
             // Both areas start as the full box between their level and the entry line. They are
             // narrowed only when a hit is found below.
@@ -358,7 +358,7 @@ namespace 너
         }
     }
 
-    class 너넂
+    class Coordinates
     {
         private PointF middleLineStart;
 

@@ -17,7 +17,7 @@ using TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls;
 
 namespace 넎;
 
-partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
+partial class OrderTradingToolView : TradingToolViewBase, ITradingToolVisualGroupingSupport
 {
     protected readonly ITradingObject tradingObject;
     public IOrder order;
@@ -124,7 +124,7 @@ partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
 
     public int Heigth => tradingObjectController.Height;
     private bool drawPointer = true;
-    public 넎낹(ITradingObject item, IGetOrderParameters getOrderParameters, ChartTradingToolsRenderer renderer, TradingToolBaseStyle style, BracketsTradingToolStyle bracketsToolStyle)
+    public OrderTradingToolView(ITradingObject item, IGetOrderParameters getOrderParameters, ChartTradingToolsRenderer renderer, TradingToolBaseStyle style, BracketsTradingToolStyle bracketsToolStyle)
     {
         tradingObject = item;
         order = item as IOrder;
@@ -200,7 +200,7 @@ partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         if ((!myRenderer.ShowPositions) && GetType() == typeof(PositionTradingToolView))
             return;
 
-        if ((!myRenderer.ShowOrders) && GetType() == typeof(넎낹))
+        if ((!myRenderer.ShowOrders) && GetType() == typeof(OrderTradingToolView))
             return;
 
         if (tradingObject == null)
@@ -575,7 +575,7 @@ partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         if ((!myRenderer.ShowPositions) && GetType() == typeof(PositionTradingToolView))
             return false;
 
-        if ((!myRenderer.ShowOrders) && GetType() == typeof(넎낹))
+        if ((!myRenderer.ShowOrders) && GetType() == typeof(OrderTradingToolView))
             return false;
 
         if (!VisibleInCurrentView)
@@ -600,7 +600,7 @@ partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
         if ((!myRenderer.ShowPositions) && GetType() == typeof(PositionTradingToolView))
             return false;
 
-        if ((!myRenderer.ShowOrders) && GetType() == typeof(넎낹))
+        if ((!myRenderer.ShowOrders) && GetType() == typeof(OrderTradingToolView))
             return false;
 
         if (!VisibleInCurrentView)
@@ -1257,7 +1257,7 @@ partial class 넎낹 : TradingToolViewBase, ITradingToolVisualGroupingSupport
             // focus removes the highlight only if this entry had set it.
             menuItem.FocusedChanged += () =>
             {
-                var visualTradingTool = myRenderer.GetToolByTicketAndType(candidate.Id, typeof(넎낹));
+                var visualTradingTool = myRenderer.GetToolByTicketAndType(candidate.Id, typeof(OrderTradingToolView));
                 if (visualTradingTool != null)
                 {
                     if (menuItem.Focused)
