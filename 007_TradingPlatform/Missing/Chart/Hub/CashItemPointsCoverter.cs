@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the converter the chart gives each window over its main bars series (Chart.3, the
+// Chart centre (h/charta): the converter the chart gives each window over its main bars series (Chart.LoadingAndInput, the
 // overlays, the range renderer); absent from the repository. It is the window's time/price converter
 // (PointsCoverter) over the cash-item series: times are the bars' times, prices the window's scale.
 // h/vwap (wave 4): the chart's windows count bars from the right edge (i1 is the bar at the right edge, as the window's

@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer;
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO;
 
 /// <summary>
-/// The TPO settings' stores that no part of the class declares (the others are in TPOChartSettings.4.cs):
+/// The TPO settings' stores that no part of the class declares (the others are in TPOChartSettings.Defaults.cs):
 /// the profile gap and frame lines, the volume-analysis step link, the marker line modes, the value-area width,
 /// the fixed ratio and the profile row count.
 /// </summary>

@@ -271,7 +271,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public override void ProcessAction()
         {
             DataCacheTool tool = this.ToolView?.dataCacheTool;
-            // kept under the drawing's name, where a new drawing of its kind reads its defaults (Chart.7)
+            // kept under the drawing's name, where a new drawing of its kind reads its defaults (Chart.WindowsAndNavigation)
             if (tool != null)
                 Application.Instance.Settings.SetSettingsAsDefault(TemplateType.Template, tool.Name, tool.Settings);
         }

@@ -1,45 +1,11 @@
-using System;
-
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
-    public class ChartValueFormatterDefault : IChartValueFormatter
+    /// <summary>
+    /// Both methods take a level, matching the per-level model of IChartLegend.
+    /// </summary>
+    public interface IChartValueFormatter
     {
-        public virtual string FormatLegend(int level, double value)
-        {
-            return value.ToString();
-        }
-
-        public virtual string FormatValue(int level, double value)
-        {
-            return value.ToString();
-        }
-    }
-
-    public class ChartValueFormatter : IChartValueFormatter
-    {
-        private Func<int, double, string> legendFormatter;
-        private Func<int, double, string> valueFormatter;
-
-        public ChartValueFormatter(Func<int, double, string> legendFormatter)
-        {
-            this.legendFormatter = legendFormatter;
-            this.valueFormatter = legendFormatter;
-        }
-
-        public ChartValueFormatter(Func<int, double, string> legendFormatter, Func<int, double, string> valueFormatter)
-        {
-            this.legendFormatter = legendFormatter;
-            this.valueFormatter = valueFormatter;
-        }
-
-        public virtual string FormatLegend(int level, double value)
-        {
-            return legendFormatter(level, value);
-        }
-
-        public virtual string FormatValue(int level, double value)
-        {
-            return valueFormatter(level, value);
-        }
+        string FormatLegend(int level, double value);
+        string FormatValue(int level, double value);
     }
 }
