@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the drawing tools' shape helper, absent from the repository, written from its callers: lines,
+// Chart centre: the drawing tools' shape helper, absent from the repository, written from its callers: lines,
 // polylines, polygons and curves inside the window's rectangle (lines cut to it first, shapes clipped to it: the
 // geometry of 난.난낦), and the rounded billets (filled, outlined, with their text).
 using System.Drawing;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): names the cluster chart and the volume-profile renderer use for the imbalance pieces the
+// Chart centre: names the cluster chart and the volume-profile renderer use for the imbalance pieces the
 // repository holds under other names (src/ImbalanceZones, src/ImbalanceData, src/ImbalanceInfo):
 // a bar's imbalance state (BarImbalanceCache: ratios, delta change, trend counts, zero prints), the last bar's box
 // state (ImbalanceBarState), a bar's zero/unfinished marks and labels (RatioInfo), the zone sides (ImbalanceZoneType:

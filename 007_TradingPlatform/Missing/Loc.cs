@@ -1,4 +1,4 @@
-// Chart centre (h/charta): stand-in for the hidden string holder Loc the chart files read (its texts are absent):
+// Chart centre: stand-in for the hidden string holder Loc the chart files read (its texts are absent):
 // each member returns a marker made from its own name; no text is guessed.
 internal static class Loc
 {
@@ -25,7 +25,7 @@ internal static class Loc
     public const string _IN_FirstRay = "{Loc._IN_FirstRay}";
     public const string _IN_MiddleLine = "{Loc._IN_MiddleLine}";
     public const string _IN_SecondRay = "{Loc._IN_SecondRay}";
-    // the position view's texts (Mobile/…/TradingTools/Position.cs, h/mobpos20)
+    // the position view's texts (Mobile/…/TradingTools/Position.cs)
     public const string GrossLabel = "{Loc.GrossLabel}";
     public const string NetLabel = "{Loc.NetLabel}";
     public const string NotAvailable = "{Loc.NotAvailable}";

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): stand-in for the hidden string holder LoggingResourceService the side profile reads (its
+// Chart centre: stand-in for the hidden string holder LoggingResourceService the side profile reads (its
 // labels' font family; the text is absent): the member returns a marker made from its own name.
 internal static class LoggingResourceService
 {

@@ -1,4 +1,4 @@
-// Chart leftovers (h/chartrest): the hidden setting-name holder's member the marker line reads (a marker).
+// Chart leftovers: the hidden setting-name holder's member the marker line reads (a marker).
 internal static partial class SettingName
 {
     public const string WIDTH_STYLE = "{SettingName.WIDTH_STYLE}";

@@ -1,4 +1,4 @@
-// Chart centre (h/charta): stand-in for the hidden string holder SettingName the chart files read (its texts are absent):
+// Chart centre: stand-in for the hidden string holder SettingName the chart files read (its texts are absent):
 // each member returns a marker made from its own name; no text is guessed.
 internal static partial class SettingName
 {

@@ -1,4 +1,4 @@
-// Account performance (h/accountperf): the windows' container of the account performance chart, absent from the
+// Account performance: the windows' container of the account performance chart, absent from the
 // repository; written from its caller (AccountPerformanceChart: WindowContainerFactory, TimeRenderer).
 using System;
 using System.Drawing;

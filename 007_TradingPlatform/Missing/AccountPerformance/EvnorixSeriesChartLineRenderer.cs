@@ -1,4 +1,4 @@
-// Account performance (h/accountperf): renderers of the account performance chart absent from the repository, written
+// Account performance: renderers of the account performance chart absent from the repository, written
 // from their callers (AccountPerformanceChart's ReturnsRenderer and CroshairLabel).
 using System.Drawing;
 using System.Drawing.Drawing2D;

@@ -1,4 +1,4 @@
-// Account performance (h/accountperf): stand-in for the hidden string holder LocalizationKeys the account performance
+// Account performance: stand-in for the hidden string holder LocalizationKeys the account performance
 // chart reads (its texts are absent): each member returns a marker made from its own name; no text is guessed. It sits
 // in the chart's namespace, so the chart's file finds it before the chart centre's global holder of the same name.
 namespace TradingPlatform.PresentationLayer.Renderers.AccountPerformanceChart

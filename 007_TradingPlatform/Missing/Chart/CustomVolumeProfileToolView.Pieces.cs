@@ -1,4 +1,4 @@
-// Chart leftovers (h/chartrest): pieces the fixed-range volume profile's view (src/VolumeProfileTools'
+// Chart leftovers: pieces the fixed-range volume profile's view (src/VolumeProfileTools'
 // CustomVolumeProfileToolView) names under obfuscated names and nothing defines; written from its calls.
 using System;
 using System.Drawing;

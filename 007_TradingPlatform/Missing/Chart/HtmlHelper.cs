@@ -1,4 +1,4 @@
-// Chart leftovers (h/chartrest): the hidden holder of the settings screen's CSS class names that the drawing level
+// Chart leftovers: the hidden holder of the settings screen's CSS class names that the drawing level
 // editor (src/_/OptionsGrid.IxvevioFibonacciLevelOptions.VC.cs) hides its custom style rows with (a marker).
 namespace 넎
 {

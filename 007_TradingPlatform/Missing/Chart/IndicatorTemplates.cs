@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the indicators' templates the indicator plates' menu offers (save, list, apply, rename,
+// Chart centre: the indicators' templates the indicator plates' menu offers (save, list, apply, rename,
 // delete), written from that menu: a store of chart object templates grouped by the indicator's name.
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Chart;

@@ -1,7 +1,7 @@
-// Chart info area (h/chartinfo, wave 4): what src/BlockTrades/BlockTradeMarkerView draws with, written from that view: the
+// Chart info area: what src/BlockTrades/BlockTradeMarkerView draws with, written from that view: the
 // marker kind and a plate helper. The trade markers' look it reads (its 냣.냣낰: the marker kind and size, the pass it is
 // drawn in, the quantity/price label and the markers' icon font) is the built trades style ChartTradingToolsDrawableItem
-// (the same members; the view names it since audit007, the written class deleted).
+// (the same members; the view names it, the written class deleted).
 using System.Drawing;
 using TradingPlatform.PresentationLayer.Plugins;
 

@@ -1,4 +1,4 @@
-// Chart info area (h/chartinfo, wave 4): the pieces src/ChartInfo (the info window's item components: the line at the
+// Chart info area: the pieces src/ChartInfo (the info window's item components: the line at the
 // top, the line at the bottom, the floating box) names and the repository does not hold, written from their callers.
 // Joined: the components' columns `ItemColumn` are the info window's items `InfoWindowCore.InfoWindowItem` (label,
 // formatted value, visibility, id, header flag; the chart's InfoWindowRenderer hands them over), the header columns

@@ -1,4 +1,4 @@
-// Chart info area (h/chartinfo, wave 4): the info window's placement contract under the name the cluster chart's
+// Chart info area: the info window's placement contract under the name the cluster chart's
 // ClusterInfoWindowManager derives from (absent from the repository). It is the placement calculator 난.난냼 the info
 // window renderer drives (mouse positions; UpdateInfoWindowDocking is the calculator's 낿: new bounds and docking).
 using System.Drawing;

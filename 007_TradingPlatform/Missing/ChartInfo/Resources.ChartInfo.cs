@@ -1,4 +1,4 @@
-// Chart info area (h/chartinfo, wave 4): stand-in for the hidden resource holder Resources the info window's columns
+// Chart info area: stand-in for the hidden resource holder Resources the info window's columns
 // (src/ChartInfo/TimeValue.cs) read (their texts are absent): the columns take the members' names as localization keys
 // (nameof); the percent format is a marker made from its name; no text is guessed.
 namespace ChartInfo

@@ -1,4 +1,4 @@
-// Chart info area (h/chartinfo, wave 4): members of the hidden string holder Strings that the chart widgets call (their
+// Chart info area: members of the hidden string holder Strings that the chart widgets call (their
 // texts are absent): each returns a marker made from its own name; no text is guessed. The context-menu plugin's name is
 // the holder PluginSettingsPredefinedKeys' (the name the host's context menu is opened under elsewhere).
 namespace TradingPlatform.PresentationLayer.Plugins

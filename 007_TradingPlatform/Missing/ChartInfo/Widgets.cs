@@ -1,4 +1,4 @@
-// Chart info area (h/chartinfo, wave 4): the on-chart widgets' state and alignment (absent from the repository), written
+// Chart info area: the on-chart widgets' state and alignment (absent from the repository), written
 // from their callers in src/ChartWidgets and src/ChartControls.
 namespace ChartWidgets
 {

@@ -1,4 +1,4 @@
-// Chart info area (h/chartinfo, wave 4): accessors of the hidden string table g.qf that the template managers
+// Chart info area: accessors of the hidden string table g.qf that the template managers
 // (src/_/TemplateManagerBase.cs) call and the table file lacks: each returns a marker made from its own name; no text is
 // decoded or guessed.
 namespace g

@@ -1,4 +1,4 @@
-// Chart trading overlay (h/mobpos20, issue 20): the position view is the repository's Mobile/…/TradingTools/Position.cs
+// Chart trading overlay: the position view is the repository's Mobile/…/TradingTools/Position.cs
 // (its class renamed PositionTradingToolView, the renderer's name for it; a global alias reaches it from the renderer's
 // namespace; the written view deleted). Its absent base ChartTradingTool is the
 // built order tool 넎.OrderTradingToolView under the names this generation of the tool calls; its StyleSettings is the P&L plate style

@@ -1,5 +1,5 @@
-// Chart trading overlay (h/charttrading, wave 4): the trading controls' text rectangle (TextRectangleController) draws
-// its plate through Vector2D.DrawingExtensions.DrawFigure, absent from the repository; h/chartE joined the call to
+// Chart trading overlay: the trading controls' text rectangle (TextRectangleController) draws
+// its plate through Vector2D.DrawingExtensions.DrawFigure, absent from the repository; the call is joined to
 // GraphicsDrawingExtensions.DrawRoundedRectangle. The caller passes no font and an empty text colour (it draws its text
 // itself right after, in its text rectangle): the figure alone is meant. DrawRoundedRectangle draws the text it is
 // given with the font it is given, and the text here is a hidden string (a marker, not empty), so every order plate

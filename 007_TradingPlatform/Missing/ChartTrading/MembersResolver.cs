@@ -1,4 +1,4 @@
-// Chart trading overlay (h/charttrading, wave 4): the holder the SL/TP tool (src/OrderTools/SlTpTradingTool.cs) reads
+// Chart trading overlay: the holder the SL/TP tool (src/OrderTools/SlTpTradingTool.cs) reads
 // its rule name, id parts and confirmation texts from; absent from the repository. The id parts are the renderer's
 // (an order's bracket tools are found under the order's id + "_SL"/"_TP", as ChartTradingToolsRenderer and the order
 // tool OrderTradingToolView look them up); the rule name and the texts are hidden: markers.

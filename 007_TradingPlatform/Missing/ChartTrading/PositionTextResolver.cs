@@ -1,4 +1,4 @@
-// Chart trading overlay (h/charttrading, wave 4): the text the SL/TP tool (PositionTextResolver.GetValue) and the order
+// Chart trading overlay: the text the SL/TP tool (PositionTextResolver.GetValue) and the order
 // controller (냣.냣냓.낿, the same call) show for the P/L at a target price when the core computes none: the distance in
 // ticks between the open and the close price, in the side's favour, times the tick's cost and the quantity, formatted
 // as an amount of the symbol's quoting asset when it has one. Absent from the repository; written from the calls.

@@ -1,4 +1,4 @@
-// Chart trading overlay (h/charttrading, wave 4): the localization group the SL/TP tool names its texts under
+// Chart trading overlay: the localization group the SL/TP tool names its texts under
 // (Resources.BUCK), absent from the repository's Resources: a hidden name, so a marker.
 namespace TradingPlatform.PresentationLayer.Plugins
 {

@@ -1,4 +1,4 @@
-// Chart trading overlay (h/charttrading, wave 4): the members the trading-tools renderer reads on its order and
+// Chart trading overlay: the members the trading-tools renderer reads on its order and
 // SL/TP views under other names than the repository's classes give them.
 using TradingPlatform.BusinessLayer;
 

@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): names the trading-objects column uses for classes the repository holds under other names.
+// DOM control: names the trading-objects column uses for classes the repository holds under other names.
 // The order/position comparers of the cancel/modify priority are Plugins/Scalper/Comparers.cs's: FIFO = ascending by time
 // (OpenTime comparer), LIFO = descending (LastUpdateTime comparer), max volume = by quantity (Volume comparer).
 global using OrderFifoComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalOrderComparer_OpenTime;
@@ -9,11 +9,11 @@ global using PositionLifoComparer = TradingPlatform.PresentationLayer.Plugins.Sc
 global using PositionMaxVolumeComparer = TradingPlatform.PresentationLayer.Plugins.Scalper.ScalperInternalPositionComparer_Volume;
 // `LocalOrders.LocalOrderEventArgs`: the core's local orders namespace.
 global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
-// The level-1 bar's date/time item (Level1BarManager) is src/_'s ToolbarRendererLevel1DateTimeItem (dom20).
+// The level-1 bar's date/time item (Level1BarManager) is src/_'s ToolbarRendererLevel1DateTimeItem.
 global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;
-// The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings (dom20).
+// The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings.
 global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;
-// The book columns' side, order-type provider and owner are the src/_ columns' hidden 너낦, 너낡 (cols20).
+// The book columns' side, order-type provider and owner are the src/_ columns' hidden 너낦, 너낡.
 global using Quantity = 너.너낦;
 global using IShowSpread = 너.너낡;
 // The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, CountRenderer and CumulativeCountRenderer (cols20).
@@ -42,10 +42,10 @@ global using VolumeAnalysisRenderer = 냤.VolumeAnalysisRenderer;
 global using ReloadType = 너.ReloadType;
 global using ScalperVolumeAnalysisRenderer = 냤.SimpleVolsProfileColumn;
 // The DOM's new-order hint (order type and quantity beside the cursor over a trading column) is src/_'s OrderHintRenderer
-// on the control as its cursor, price and order-type provider (audit007).
+// on the control as its cursor, price and order-type provider.
 global using ScalperTradingRenderer = 냣.OrderHintRenderer;
 // The DOM's recent bid and ask trade-size columns are src/ScalperPriceLadder's BidCumulativeColumnBase/AskCumulativeColumnBase
-// on CumulativeColumnBase and LevelColumnBase, the recent-levels cache's clients (audit007; their absent base in
+// on CumulativeColumnBase and LevelColumnBase, the recent-levels cache's clients (their absent base in
 // RecentCumulativeColumns.cs).
 global using RecentCumulativeSizeRenderer = ScalperPriceLadder.Columns.LevelColumnBase;
 global using RecentTradeSizeRenderer = ScalperPriceLadder.Columns.CumulativeColumnBase;

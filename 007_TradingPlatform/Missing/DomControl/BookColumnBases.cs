@@ -1,4 +1,4 @@
-// DOM columns (cols20, issue 20): the absent bases of src/_'s DOM book columns, written from the columns themselves
+// DOM columns: the absent bases of src/_'s DOM book columns, written from the columns themselves
 // (SizeColumn, the orders count CountRenderer, the cumulative count CumulativeCountRenderer) and from DOMControl, which creates them in place of the
 // written SizeRenderer/CountRenderer/CumulativeCountRenderer. They stand on the DOM control's column base: a cell per
 // row of the side the column shows (DataType), clicks that trade (냤냈), the column's total in the total bar.

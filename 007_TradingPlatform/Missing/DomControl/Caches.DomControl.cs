@@ -1,5 +1,5 @@
-// DOM control (h/domcontrol): what DOMControl asks of the model's caches (Missing/Scalper) and of ScalperStrings
-// (Missing/Ladder): resets by side. (Whether a shown column feeds on them is the calculators' own HasActiveClients: cols20
+// DOM control: what DOMControl asks of the model's caches (Missing/Scalper) and of ScalperStrings
+// (Missing/Ladder): resets by side. (Whether a shown column feeds on them is the calculators' own HasActiveClients: the DOM columns
 // dropped the written one that hid it, so the caches never heard of it.)
 using System.Collections.Generic;
 using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         /// <summary>The volumes traded at a price (the last-trade columns' name).</summary>
         public bool TryGetValue(double price, out TradingPlatform.PresentationLayer.Renderers.Scalper.Calculations.PreparedValues level) => this.낿(price, out level);
 
-        /// <summary>The same, under the ScalperPriceLadder columns' name (audit007).</summary>
+        /// <summary>The same, under the ScalperPriceLadder columns' name.</summary>
         public bool TryGetEntry(double price, out TradingPlatform.PresentationLayer.Renderers.Scalper.Calculations.PreparedValues level) => this.낿(price, out level);
     }
 

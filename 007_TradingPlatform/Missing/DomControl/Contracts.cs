@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): the contracts DOMControl implements and its column renderers take, written from their
+// DOM control: the contracts DOMControl implements and its column renderers take, written from their
 // callers (DOMControl, TradingObjectsRendererBase); the repository holds none of them.
 using System;
 using System.Collections.Generic;
@@ -131,14 +131,14 @@ namespace 너
     }
 
     /// <summary>The price under the mouse in a trading column (NaN: none): what src/_'s new-order hint OrderHintRenderer
-    /// reads its price from (the control; audit007).</summary>
+    /// reads its price from (the control).</summary>
     public interface 너났
     {
         double MouseOnPrice { get; }
     }
 
     /// <summary>The cursor's place in the control, where OrderHintRenderer draws its hint (ScalperControlBase's
-    /// CurCursorLocation; audit007).</summary>
+    /// CurCursorLocation).</summary>
     public interface 너넑
     {
         Point CurCursorLocation { get; }

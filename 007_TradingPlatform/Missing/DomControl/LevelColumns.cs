@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): the book columns of the DOM ladder (size, orders count, money, their cumulative forms,
+// DOM control: the book columns of the DOM ladder (size, orders count, money, their cumulative forms,
 // imbalance), written from DOMControl's calls. Each draws its value from DOMDataModelBase's rows (Size, NumberOrders,
 // Size x Price, CumulativeSize/Count/Money, Imbalance) for the rows of its side (DataType). The size, count and money
 // columns trade: a left click on a row places an order of the control's order type at that row's price through the

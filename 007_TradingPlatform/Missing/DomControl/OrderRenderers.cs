@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): the DOM ladder's order columns (buy, sell, buy+sell), written from DOMControl's calls on
+// DOM control: the DOM ladder's order columns (buy, sell, buy+sell), written from DOMControl's calls on
 // the repository's TradingObjectsRendererBase: they show the account's working orders on the symbol (the buy and sell
 // columns also its open positions) and their SL/TP levels at their prices, and a pop-up of the orders at a row
 // (SubOrdersRenderer).

@@ -1,7 +1,7 @@
-// DOM control (h/domcontrol): the DOM ladder's other columns, written from DOMControl's calls (absent from the
+// DOM control: the DOM ladder's other columns, written from DOMControl's calls (absent from the
 // repository): price, other accounts' order comments, cumulative book changes
-// (from its liquidity-changes cache) and the volume-analysis columns' refresh modes (the columns are src/_'s since cols20b;
-// the recent bid/ask trade sizes are src/ScalperPriceLadder's since audit007).
+// (from its liquidity-changes cache) and the volume-analysis columns' refresh modes (the columns are src/_'s;
+// the recent bid/ask trade sizes are src/ScalperPriceLadder's).
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -124,7 +124,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
     }
 
     /// <summary>The cumulative book changes: the sum of a price's size changes since the values were last reset (the
-    /// liquidity changes' cumulative values), per side, on src/_'s book-changes base (no repository twin; cols20).</summary>
+    /// liquidity changes' cumulative values), per side, on src/_'s book-changes base (no repository twin).</summary>
     internal class ScalperLiquidityCumulativeChangesRenderer : 냤.ScalperLiquidityChangesRendererBase
     {
         public ScalperLiquidityCumulativeChangesRenderer(ScalperGeneralSettings settings, Level2ModelBase model, LiquidityChangesCache cache, IRenderingNativeControl nativeControl) : base(settings, model, cache, nativeControl)

@@ -1,4 +1,4 @@
-// DOM columns (cols20, issue 20): the absent bases of Plugins/Scalper's PnlColumn (the DOM's P/L column), written from
+// DOM columns: the absent bases of Plugins/Scalper's PnlColumn (the DOM's P/L column), written from
 // it: ScalperPriceColumn, a DOM column keyed by the rows' prices, on ScalperColumnBase (the base PnlColumn casts to for a
 // row's text brush), both on src/_'s DOM column base 냤냒 under the names PnlColumn uses; its string table LocalStrings
 // (markers made from each name); its cell style CellStyle/CellStyleType = src/_'s CellStyle/CellStyleType (aliases in Aliases.cs).

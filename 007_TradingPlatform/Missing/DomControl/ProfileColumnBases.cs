@@ -1,4 +1,4 @@
-// DOM columns (cols20, issue 20): the absent base 냤냒 of src/_'s DOM columns that draw their own cells
+// DOM columns: the absent base 냤냒 of src/_'s DOM columns that draw their own cells
 // (ScalperRendererWithTradesProfile and the book-changes columns on it), written from those columns: a DOM column (cells
 // per row of the ladder) with the row's text brush 넌, the row's style 낒 (a highlight of the row: CellStyle of kind CellStyleType), the
 // text format 낒낻냷 of the column's alignment, the widest text drawn 낒낻냲 (fitted to on a double click of the header's
@@ -35,12 +35,12 @@ namespace 냤
         /// <summary>The header text the column names itself by (a hidden-table marker here).</summary>
         public string DefaultHeaderText { get; set; }
 
-        /// <summary>The column's visibility is offered in its settings; its total can be filtered (cols20b).</summary>
+        /// <summary>The column's visibility is offered in its settings; its total can be filtered.</summary>
         public bool AllowManageVisibility { get; set; }
 
         public bool AllowTotalFiltration { get; set; }
 
-        /// <summary>The column's data is being loaded (cols20b).</summary>
+        /// <summary>The column's data is being loaded.</summary>
         public virtual bool IsLoading => false;
 
         /// <summary>The column has a total in the total bar.</summary>
@@ -183,7 +183,7 @@ namespace 너
         Highlight,
         낒냶냿,
         Bracket = 낒냶냿,
-        /// <summary>No brushes configured (the ScalperPriceLadder columns' DOMItemBrushesType, audit007).</summary>
+        /// <summary>No brushes configured (the ScalperPriceLadder columns' DOMItemBrushesType).</summary>
         None
     }
 

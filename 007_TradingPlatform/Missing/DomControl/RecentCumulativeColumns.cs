@@ -1,4 +1,4 @@
-// DOM columns (audit007, issue 20): the DOM's recent bid and ask trade-size columns are src/ScalperPriceLadder's
+// DOM columns: the DOM's recent bid and ask trade-size columns are src/ScalperPriceLadder's
 // BidCumulativeColumnBase/AskCumulativeColumnBase (each price's volume traded at the bid or ask since a reset, from the DOM
 // model's recent cumulative levels 난냛, with the side's total) in place of the written RecentBid/AskTradeSizeRenderer
 // (aliases in Aliases.cs). Their absent base ScalperColumnBase is written here on the DOM column base of the Plugins/Scalper

@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): the ladder column base the DOM control lays out (written from DOMControl's and
+// DOM control: the ladder column base the DOM control lays out (written from DOMControl's and
 // TradingObjectsRendererBase's calls; absent from the repository). A column draws one cell per row of the ladder model
 // (DOMDataModelBase.Items, row i at IndexToPixel(top, i)) and can be resized by dragging its right edge.
 using System;

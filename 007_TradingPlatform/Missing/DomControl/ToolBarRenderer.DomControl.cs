@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): 046's DOM trader panel keeps the toolbar items it adds (`x = ToolBarRenderer.AddItem(item)`).
+// DOM control: 046's DOM trader panel keeps the toolbar items it adds (`x = ToolBarRenderer.AddItem(item)`).
 namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
 {
     public partial class ToolBarRenderer

@@ -1,4 +1,4 @@
-// Ladder trading objects (ladder20, issue 20): the order columns (TradingObjectsRendererBase) under the hidden names
+// Ladder trading objects: the order columns (TradingObjectsRendererBase) under the hidden names
 // src/_'s order, position and SL/TP tools (VisibleObject and its subclasses) call their owner by: forwards to its readable members,
 // and the side colour sets the tools paint with (CustomScalper's ColumnColors: Color1/Color2 text and body of an order or
 // position, Color4/Color3 text and body of an SL/TP), from the theme.

@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): the DOM ladder's non-column parts, written from DOMControl's calls (absent from the
+// DOM control: the DOM ladder's non-column parts, written from DOMControl's calls (absent from the
 // repository): the column header (names, column chooser), the totals bar, the rows' background, the centre line, the
 // day range map, the orders table, the compact book/trade strip and the new-order hint.
 using System;

@@ -1,4 +1,4 @@
-// DOM control (h/domcontrol): the DOM control's string holder `strings` (setting names, column names, labels) is
+// DOM control: the DOM control's string holder `strings` (setting names, column names, labels) is
 // absent (a hidden table): each member is a marker made from its own name, as the other holders in Missing/Holders.
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Controls
 {

@@ -1,4 +1,4 @@
-// DOM surface panel (h/dompanel): the check of the window's own horizontal scale that 046's DOM surface panel calls
+// DOM surface panel: the check of the window's own horizontal scale that 046's DOM surface panel calls
 // after it sets its chart up: the current scale is snapped to the active zoom levels, as the chart's zoom does.
 using System;
 

@@ -1,4 +1,4 @@
-// DOM surface (h/domsurface): the hidden string holders the gaps renderer reads (gs.qf, ls; their texts are absent):
+// DOM surface: the hidden string holders the gaps renderer reads (gs.qf, ls; their texts are absent):
 // each member is a marker made from its own name; no text is guessed. A font made from the marker name falls back to
 // the default family.
 namespace gs

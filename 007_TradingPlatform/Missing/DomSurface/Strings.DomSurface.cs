@@ -1,4 +1,4 @@
-// DOM surface (h/domsurface): stand-in for the hidden string holder the DOM surface settings read (its texts are absent):
+// DOM surface: stand-in for the hidden string holder the DOM surface settings read (its texts are absent):
 // each member is a marker made from its own name (the same marker the holder Plugins.Strings gives); no text is guessed.
 // The settings file names it Strings (a using alias), so it does not meet the shared holder Plugins.Strings.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface

@@ -1,4 +1,4 @@
-// DOM surface (h/domsurface): stand-ins for the hidden holders the book panel of the DOM surface reads (UiConstants,
+// DOM surface: stand-ins for the hidden holders the book panel of the DOM surface reads (UiConstants,
 // SettingsHolderKeys; their texts are absent): each member is a marker made from its own name, in brackets (braces would
 // make the number format among them invalid); no text is guessed. Setting keys stay distinct, so settings round-trip.
 namespace TradingPlatform.PresentationLayer.Renderers

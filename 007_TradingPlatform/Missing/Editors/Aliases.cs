@@ -2,7 +2,7 @@
 // the time-in-trade row by obfuscated names: joined to the readable classes.
 global using 넎넍 = TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemListViewController;
 global using 넎낕 = TradingPlatform.PresentationLayer.Plugins.ViewControllers.TimeInTradeItemViewController;
-// The Fibonacci level editors (h/pres007) name their level row FibonacciViewController (readable copy) and 냤냂 (the
+// The Fibonacci level editors name their level row FibonacciViewController (readable copy) and 냤냂 (the
 // Ixvevio copy): the rows are src/_'s 넎.넎낓 and 냤.IxvevioFibonacciLevelViewController.
 global using FibonacciViewController = 넎.넎낓;
 global using 냤냂 = 냤.IxvevioFibonacciLevelViewController;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the hidden string holder the chart plates read their "no data" text from
+// Chart centre: the hidden string holder the chart plates read their "no data" text from
 // (EmulatorBasedHelper.StringsHelper); its text is absent, so it returns a marker made from its own name.
 namespace EmulatorBasedHelper
 {

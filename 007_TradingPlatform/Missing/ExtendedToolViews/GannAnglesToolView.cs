@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the view the tool factory (ToolView.Create) makes for DrawingType.GannAngles; absent from the
+// Chart centre: the view the tool factory (ToolView.Create) makes for DrawingType.GannAngles; absent from the
 // repository. It draws as every tool view does (the lines between its points, its points and selection) under the
 // drawing type's title.
 using TradingPlatform.BusinessLayer.Chart;

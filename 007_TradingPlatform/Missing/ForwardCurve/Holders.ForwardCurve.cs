@@ -1,4 +1,4 @@
-// Forward curve (h/fwd): the plates' font.
+// Forward curve: the plates' font.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
     /// <summary>The forward curve plates' font (Sansation): the interface's default family, as no font file is here.</summary>

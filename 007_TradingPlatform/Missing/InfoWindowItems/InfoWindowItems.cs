@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the info window's rows the repository lacks (volumes, delta, CVD, OBV, open interest, the
+// Chart centre: the info window's rows the repository lacks (volumes, delta, CVD, OBV, open interest, the
 // symbol's day figures, spread, trade counts), written from the info window renderer that lists them. Their labels
 // are hidden strings elsewhere: here markers made from the type names.
 using TradingPlatform.BusinessLayer;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): stand-in for the hidden string holder LocalizedStrings the imbalance info box reads (setting
+// Chart centre: stand-in for the hidden string holder LocalizedStrings the imbalance info box reads (setting
 // names, texts, its localization context, its font family; the texts are absent): each member returns a marker made
 // from its own name; no text is guessed.
 namespace Localization

@@ -1,5 +1,5 @@
 // The column base DOMColumnBase (src/DOMColumns) stands on ScalperColumnBase and names its sizing types from the namespace
-// ColumnSizing; absent from the repository (dom20b, written from DOMColumnBase's and the market-depth control's calls).
+// ColumnSizing; absent from the repository (written from DOMColumnBase's and the market-depth control's calls).
 global using ResizeResult = 너.ResizeResult;
 
 namespace ColumnSizing

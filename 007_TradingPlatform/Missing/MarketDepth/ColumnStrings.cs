@@ -1,5 +1,5 @@
 // The string tables DOMColumnBase (src/DOMColumns) reads its setting names, menu texts and plugin parameter names from;
-// absent from the repository (dom20b). Hidden strings are not decoded: each entry is a marker made from its own name.
+// absent from the repository. Hidden strings are not decoded: each entry is a marker made from its own name.
 namespace DOMColumns
 {
     internal static class Native

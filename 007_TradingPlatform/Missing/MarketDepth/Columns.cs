@@ -1,4 +1,4 @@
-// The market-depth control's side columns that the repository lacks (h/mdcontrol, written from MarketDepthControl,
+// The market-depth control's side columns that the repository lacks (written from MarketDepthControl,
 // which makes one of each per side on the MD data model; drawn row by row as src/_'s market-depth columns do). The
 // separator (냤낫), the cumulative total (냤냳) and the totals row (냤넄) are src/_'s ScalperSeparatorColumn,
 // ScalperQuantityColumn and TotalsRowRenderer, the size and price columns (냤냉, 냤넆) src/ScalperColumns' ScalperSizeColumn

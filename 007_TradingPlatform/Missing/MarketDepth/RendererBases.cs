@@ -1,4 +1,4 @@
-// Bases of the market-depth control's renderers that the repository lacks (h/mdcontrol, written from their callers:
+// Bases of the market-depth control's renderers that the repository lacks (written from their callers:
 // src/_/LadderTool.cs, TotalsRowRenderer.cs, LadderViewRendererGrid.cs and the market-depth columns).
 namespace 넎
 {

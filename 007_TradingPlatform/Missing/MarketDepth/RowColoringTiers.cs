@@ -1,5 +1,5 @@
 // The tier bases of src/_'s market-depth row colourings (PriceLevelMDColoringModeCumulative = by rows, ...Gradient = by
-// cumulative size, ...GradientPoints = by price); absent from the repository, written from those three (h/ladder). The
+// cumulative size, ...GradientPoints = by price); absent from the repository, written from those three. The
 // settings' keys are the hidden accessors GradientPoints uses (markers).
 namespace Platform.Renderers.LadderView.Model
 {

@@ -1,4 +1,4 @@
-// h/optmain: the option analyser chart's absent pieces, written from their callers.
+// the option analyser chart's absent pieces, written from their callers.
 using System.Drawing;
 
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.OptionsAnalyserChart

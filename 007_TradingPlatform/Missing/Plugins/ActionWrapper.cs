@@ -3,7 +3,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.CustomActions;
 /// <summary>A custom action kept as its settings (its kind is the ActionCode setting), as alerts store their actions.</summary>
 public class ActionWrapper
 {
-    public IList<SettingItem> Settings { get; set; } // set: the advanced alert editor copies an edited action back (h/cond)
+    public IList<SettingItem> Settings { get; set; } // set: the advanced alert editor copies an edited action back
 
     public ActionWrapper(IList<SettingItem> settings)
     {

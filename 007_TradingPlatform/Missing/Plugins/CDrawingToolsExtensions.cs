@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the hidden holder of the drawing-removal confirmation's setting keys and texts the chart's
+// Chart centre: the hidden holder of the drawing-removal confirmation's setting keys and texts the chart's
 // removal request reads (CDrawingToolsExtensions.*); its strings are absent, so each is a marker made from its name.
 namespace TradingPlatform.PresentationLayer.Plugins
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the members of the string holder Constants the chart files read (texts absent): markers.
+// Chart centre: the members of the string holder Constants the chart files read (texts absent): markers.
 namespace TradingPlatform.PresentationLayer.Plugins
 {
     internal static partial class Constants

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): more members of the string holder Constants the drawing tools read (texts absent): markers.
+// Chart centre: more members of the string holder Constants the drawing tools read (texts absent): markers.
 namespace TradingPlatform.PresentationLayer.Plugins
 {
     internal static partial class Constants

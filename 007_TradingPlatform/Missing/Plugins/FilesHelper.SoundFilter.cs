@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the sound files' filter the alert settings' file pickers use.
+// Chart centre: the sound files' filter the alert settings' file pickers use.
 namespace TradingPlatform.PresentationLayer.Plugins
 {
     public static partial class FilesHelper

@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): stand-in for the resource strings the chart reads for its keyboard trading label (their
+// Chart centre: stand-in for the resource strings the chart reads for its keyboard trading label (their
 // texts are absent): markers made from the names.
 namespace TradingPlatform.PresentationLayer.Plugins
 {

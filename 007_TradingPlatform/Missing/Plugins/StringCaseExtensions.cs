@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the first-letter case helpers the SL/TP plate uses to tell its stop-loss glyph (lower case)
+// Chart centre: the first-letter case helpers the SL/TP plate uses to tell its stop-loss glyph (lower case)
 // from its take-profit glyph (upper case).
 namespace TradingPlatform.PresentationLayer.Plugins
 {

@@ -1,4 +1,4 @@
-// Chart leftovers (h/chartrest): members of the hidden string holder Strings that the chart-side files call as
+// Chart leftovers: members of the hidden string holder Strings that the chart-side files call as
 // methods (their texts are absent): each returns a marker made from its own name; no text is guessed.
 namespace TradingPlatform.PresentationLayer.Plugins
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): more members of the hidden string holder Strings the drawing tools read (texts absent):
+// Chart centre: more members of the hidden string holder Strings the drawing tools read (texts absent):
 // each returns a marker made from its own name; no text is guessed.
 namespace TradingPlatform.PresentationLayer.Plugins
 {

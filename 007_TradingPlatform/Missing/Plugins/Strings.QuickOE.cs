@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the quick order entry's texts and setting names the trading tools renderer reads from the
+// Chart centre: the quick order entry's texts and setting names the trading tools renderer reads from the
 // hidden string holder (Strings.QuickOE.*): their texts are absent, so each returns a marker made from its own name.
 namespace TradingPlatform.PresentationLayer.Plugins
 {

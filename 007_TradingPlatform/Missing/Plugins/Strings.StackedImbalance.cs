@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the stacked-imbalance settings' names and texts in the hidden string holder Strings (its texts
+// Chart centre: the stacked-imbalance settings' names and texts in the hidden string holder Strings (its texts
 // are absent): each member returns a marker made from its own name; no text is guessed.
 namespace TradingPlatform.PresentationLayer.Plugins
 {

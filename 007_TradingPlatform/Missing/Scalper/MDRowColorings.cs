@@ -2,7 +2,7 @@
 // for a row of a side: 냣냳 is their base (sell/buy colour pairs, their settings, the theme's colours), 넎넊 colours
 // relative to the side's sizes, 넎냃 in steps to the side's largest size. 너낙 is one size-threshold colour level. The
 // colourings by rows, by cumulative size and by price are src/_'s PriceLevelMDColoringModeCumulative, ...Gradient and
-// ...GradientPoints (h/ladder; their tier bases in Missing/MarketDepth/RowColoringTiers.cs).
+// ...GradientPoints (their tier bases in Missing/MarketDepth/RowColoringTiers.cs).
 namespace 너
 {
     using System.Drawing;

@@ -2,7 +2,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
 {
     public partial class TableColumnDefinition
     {
-        /// <summary>The column offers its filter (the strategies manager's log and metrics tables, h/stratmgr).</summary>
+        /// <summary>The column offers its filter (the strategies manager's log and metrics tables).</summary>
         public bool ShowFilter = true;
         /// <summary>The column shows its header.</summary>
         public bool ShowHeader = true;

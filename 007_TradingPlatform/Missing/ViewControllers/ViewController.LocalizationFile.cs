@@ -1,6 +1,6 @@
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
 {
-    // Named by the expression container editor (h/cond): the localisation group its texts are looked up in; none set,
+    // Named by the expression container editor: the localisation group its texts are looked up in; none set,
     // the common group.
     public partial class ViewController
     {

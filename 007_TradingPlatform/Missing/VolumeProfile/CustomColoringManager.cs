@@ -1,4 +1,4 @@
-// Volume profile (h/volprofile, wave 4): the profile contents' and cluster cells' custom level colouring is the
+// Volume profile: the profile contents' and cluster cells' custom level colouring is the
 // repository's VolumeProfileColoring (src/_/VolumeProfileColoring.cs); this names it as its callers do
 // (VolumeProfileContentSettings, VolumeProfileRenderer, ClusterChartRenderer).
 using System.Collections.Generic;

@@ -1,10 +1,10 @@
-// Volume profile (h/volprofile, wave 4): the pieces the DOM model's two level caches of the repository name and nothing
+// Volume profile: the pieces the DOM model's two level caches of the repository name and nothing
 // holds, written from them: the recent cumulative levels cache 난냛 (src/_/VolumeProfileView.cs: traded volume per price
 // by side since a reset, with its time resetter 난낧) and LiquidityChangesCalculator (size added to/taken from each book
 // level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name 난냛 overrides); 너낟 = how values are
 // reset (never, after a time, after a number of trades, at a new trading day); 너냆 = a resetter (handlers told when it
 // triggers, restart, trades fed to it), 난냲 = the trades-count resetter, 난넂 = the new-day resetter (a recent cumulative
-// level and its side are the built PreparedValues/RecentFilledData since audit007, 난냛's calls renamed); 너냩/너냗 = a liquidity level and its side; 너냼.낒 = ticks in a price distance.
+// level and its side are the built PreparedValues/RecentFilledData, 난냛's calls renamed); 너냩/너냗 = a liquidity level and its side; 너냼.낒 = ticks in a price distance.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

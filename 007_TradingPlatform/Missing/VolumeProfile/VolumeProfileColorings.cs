@@ -1,4 +1,4 @@
-// Volume profile (h/volprofile, wave 4): the pieces the repository's custom level colouring (src/_/VolumeProfileColoring.cs,
+// Volume profile: the pieces the repository's custom level colouring (src/_/VolumeProfileColoring.cs,
 // its colouring base VolumeProfileColoringBase in src/_/PlugIn.VolumeProfile_Indicator+__.cs and the level item
 // ColoringLevelItem) names and nothing holds, written from those callers. 냣남 = ColoringLevelItem (a level with its
 // session and alert); 냣낚 = VolumeProfileColoringBase under the names VolumeProfileColoring calls; 난냇 = the colouring

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the profile's second point of control (the "auction" POC) the renderer asks a filtered
+// Chart centre: the profile's second point of control (the "auction" POC) the renderer asks a filtered
 // profile for: the level with the largest value after the POC, compared as the POC was (by absolute value where the
 // POC's value was taken so). Found once per filtered profile and kept with it.
 using System;

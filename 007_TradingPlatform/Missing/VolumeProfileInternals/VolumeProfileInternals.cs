@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the volume-profile renderer's internals (namespace VolumeProfileInternals, imported by
+// Chart centre: the volume-profile renderer's internals (namespace VolumeProfileInternals, imported by
 // VolumeProfileRenderer), absent from the repository; written from the renderer's calls.
 using System;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-// VWAP (h/vwap, wave 4): the VWAP drawing's view (VwapToolView) gives the drawing the handler that reloads its line;
+// VWAP: the VWAP drawing's view (VwapToolView) gives the drawing the handler that reloads its line;
 // the drawing calls it when a setting that needs a new calculation changes (its OnRequiredSettingsChanged).
 using System;
 

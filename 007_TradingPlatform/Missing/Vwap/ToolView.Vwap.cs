@@ -1,4 +1,4 @@
-// VWAP (h/vwap, wave 4): the view's drawing state under the names the VWAP drawing's view (VwapToolView) reads as its
+// VWAP: the view's drawing state under the names the VWAP drawing's view (VwapToolView) reads as its
 // "Tool": selection state, the moving point (-1: none) and whether the view is the one the chart draws while the user
 // creates the drawing (ChartNewToolRenderer makes that view with chart id -1; the chart's own views get their chart's).
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

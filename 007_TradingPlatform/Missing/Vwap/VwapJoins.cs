@@ -1,4 +1,4 @@
-// VWAP (h/vwap, wave 4): names the VWAP renderer and drawing use for types the repository holds under other names.
+// VWAP: names the VWAP renderer and drawing use for types the repository holds under other names.
 global using VWAPPlotStyle = 난.난낭;
 // the forward extensions' result the line renderer takes is the repository's forward-extension builder
 global using VwapHistoryAreasResult = 너.VwapForwardExtensions;

@@ -1,4 +1,4 @@
-// VWAP (h/vwap, wave 4): the kind of a forward-extension line of a VWAP range and the band price calculator; absent from
+// VWAP: the kind of a forward-extension line of a VWAP range and the band price calculator; absent from
 // the repository. The lines are PluginHelpers' TimeInterval and IndicatorInterval (Missing/VwapLines.cs).
 using System;
 using TradingPlatform.BusinessLayer.Abstractions;

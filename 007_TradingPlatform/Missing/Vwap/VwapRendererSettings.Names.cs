@@ -1,4 +1,4 @@
-// VWAP (h/vwap, wave 4): the members the VWAP line renderer (VwapDataRenderer) and the VWAP drawing
+// VWAP: the members the VWAP line renderer (VwapDataRenderer) and the VWAP drawing
 // (CustomVwapDataCacheTool, VwapToolView) read from the settings under other names.
 using System.Collections.Generic;
 using System.Drawing;
@@ -27,14 +27,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
             set => this.VwapLinePen = value;
         }
 
-        // the setting names the ladder's VWAP drops from its appearance list (h/ladder): the deviation line is this
+        // the setting names the ladder's VWAP drops from its appearance list: the deviation line is this
         // generation's; no item here carries the other three (markers)
         internal const string LINE_STANDARD_DEVIATION = SettingNames.STD_DEVIATION_LINE_SI;
         internal const string COLOR_SMB = "{VwapRendererSettings.COLOR_SMB}";
         internal const string COLOR_WORKING_TIME = "{VwapRendererSettings.COLOR_WORKING_TIME}";
         internal const string TAG_LINE_COLOR_COMMON = "{VwapRendererSettings.TAG_LINE_COLOR_COMMON}";
 
-        /// <summary>The settings a VWAP settings dialog shows (the ladder's VWAP appearance, h/ladder).</summary>
+        /// <summary>The settings a VWAP settings dialog shows (the ladder's VWAP appearance).</summary>
         internal IList<SettingItem> ShowSettingsDialog() => this.Settings;
 
         /// <summary>The general group (period, data and price types, calculation).</summary>

@@ -689,7 +689,7 @@ namespace g
     public static string 냎냇() => "{냎냇}";
     public static string 냎냈() => "{냎냈}";
     public static string 냎냉() => "{냎냉}";
-    public static string 냎냌() => "{{냎냌}}"; // a format string (the delta calculation's "Default" caption): escaped, so it formats to its marker (h/ladder)
+    public static string 냎냌() => "{{냎냌}}"; // a format string (the delta calculation's "Default" caption): escaped, so it formats to its marker
     public static string 냎냍() => "{냎냍}";
     public static string 냎냎() => "{냎냎}";
     public static string 냎냐() => "{냎냐}";
@@ -1217,7 +1217,7 @@ namespace g
     public static string 냴넇() => "{냴넇}";
     public static string 냴넊() => "{냴넊}";
     public static string 냴넋() => "{냴넋}";
-    public static string 냴넏() => "{{냴넏}}"; // a format string (the fixed-range profile's step caption): escaped, so it formats to its marker (h/chartrest)
+    public static string 냴넏() => "{{냴넏}}"; // a format string (the fixed-range profile's step caption): escaped, so it formats to its marker
     public static string 냴넑() => "{냴넑}";
     public static string 냵() => "{냵}";
     public static string 냶() => "{냶}";

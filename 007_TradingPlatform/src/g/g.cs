@@ -1320,7 +1320,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
     UtilityProcess,
     WITH_JS_OBJECTS,
     Webview2,
-    Full = Browser, // the watchlist's name: the panel's whole view is the browser (h/orders)
+    Full = Browser, // the watchlist's name: the panel's whole view is the browser
   }
 
   /// <summary>

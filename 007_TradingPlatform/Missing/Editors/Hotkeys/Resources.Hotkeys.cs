@@ -9,7 +9,7 @@ internal static class Resources
     public const string 낀넌넃 = "{Resources.낀넌넃}";
     public const string 낰냣 = "{Resources.낰냣}";
     public const string 언넎넏넚넏넎 = "{Resources.언넎넏넚넏넎}";
-    // the hotkey row's (src/_/HotkeyItemViewController, h/chart20): its chips' templates, its save button's text and event
+    // the hotkey row's (src/_/HotkeyItemViewController): its chips' templates, its save button's text and event
     public const string 넌넞넘넏 = "{Resources.넌넞넘넏}";
     public const string 넡낱넵 = "{Resources.넡낱넵}";
     public const string 넏넠넘넞넏 = "{Resources.넏넠넘넞넏}";

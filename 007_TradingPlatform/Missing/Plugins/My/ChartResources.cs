@@ -1,4 +1,4 @@
-// Chart centre (h/chartb): stand-ins for the hidden resource holders the chart's drawing commands read (their texts are
+// Chart centre: stand-ins for the hidden resource holders the chart's drawing commands read (their texts are
 // absent): each member returns a marker made from its own name; no text is guessed.
 namespace TradingPlatform.PresentationLayer.Plugins.My
 {

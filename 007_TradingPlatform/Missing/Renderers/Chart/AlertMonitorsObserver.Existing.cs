@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the test the tools cache asks the alert-lines observer for: whether an alert line's price
+// Chart centre: the test the tools cache asks the alert-lines observer for: whether an alert line's price
 // alert still exists (the application's alerts hold its id).
 using System.Linq;
 using Application = TradingPlatform.PresentationLayer.Plugins.Application;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): what the bar statistic renderer asks of the profile and the table, under its names: a bar's
+// Chart centre: what the bar statistic renderer asks of the profile and the table, under its names: a bar's
 // profile (VolumeProfileData.Create) and its value area (the profile's value-area range, 난.난낵), the visible column's
 // field and settings, its hidden texts (marker) and the bar duration's format.
 global using FindMaximum = 난.난낵;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the window area a curve view last projected its points into (the Fibonacci spiral draws
+// Chart centre: the window area a curve view last projected its points into (the Fibonacci spiral draws
 // its spiral only once it has one), absent from BaseCurveToolView.cs.
 using System.Drawing;
 

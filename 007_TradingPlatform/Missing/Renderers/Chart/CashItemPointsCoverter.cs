@@ -1,7 +1,7 @@
-// Chart centre (h/charta): the converter the chart gives each window over its main bars series (Chart.LoadingAndInput, the
+// Chart centre: the converter the chart gives each window over its main bars series (Chart.LoadingAndInput, the
 // overlays, the range renderer); absent from the repository. It is the window's time/price converter
 // (PointsCoverter) over the cash-item series: times are the bars' times, prices the window's scale.
-// h/vwap (wave 4): the chart's windows count bars from the right edge (i1 is the bar at the right edge, as the window's
+// the chart's windows count bars from the right edge (i1 is the bar at the right edge, as the window's
 // GetBarIndexByScreenX reads it), so the converter is the right-edge one; and the bars' times are read from the series'
 // bar times: the base converters read a series' level 0 as its time, which the cash-item series gives as the bar's open
 // price (every time was off the series: x 0, and a screen x gave a price as its time). It is also the window's

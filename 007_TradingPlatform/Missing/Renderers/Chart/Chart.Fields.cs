@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the chart's state that its partial files read under names no partial declares. Where the
+// Chart centre: the chart's state that its partial files read under names no partial declares. Where the
 // chart's first partial (Chart.cs) already holds the value under another name, the name here reads and writes that
 // field (one value, two names); the rest are the backing fields of the chart's events and properties.
 using System;

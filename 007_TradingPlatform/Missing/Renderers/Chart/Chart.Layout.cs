@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the chart's layout pieces its settings getter/setter call and no file holds, written from
+// Chart centre: the chart's layout pieces its settings getter/setter call and no file holds, written from
 // their callers: the overlays (compare symbols) and the hidden indicators saved with the chart, the separate price
 // scale's settings, the disconnection mark, the info window kinds that keep no hovered-bar option.
 using System;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the chart's members its partial files call and no partial holds, written from the callers
+// Chart centre: the chart's members its partial files call and no partial holds, written from the callers
 // (or joined to the member that does the work under another name).
 using System.Collections.Generic;
 using System.Drawing;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the chart menu's pieces its builder (GetDefaultChartMenu) calls, written from it: the
+// Chart centre: the chart menu's pieces its builder (GetDefaultChartMenu) calls, written from it: the
 // order-entry item, the range items (they carry the chart), the futures rollover to a sibling contract.
 using System;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartBE): while the chart's controller holds refreshes back, a change that needs one only marks the
+// Chart centre: while the chart's controller holds refreshes back, a change that needs one only marks the
 // chart (several changes then share the refresh its owner asks for afterwards).
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

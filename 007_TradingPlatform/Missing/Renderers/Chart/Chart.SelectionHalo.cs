@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the colour the drawing tools' selection halo and labels' backs take, absent from the chart.
+// Chart centre: the colour the drawing tools' selection halo and labels' backs take, absent from the chart.
 using System.Drawing;
 using TradingPlatform.PresentationLayer.Plugins;
 

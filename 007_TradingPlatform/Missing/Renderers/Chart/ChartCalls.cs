@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): members the chart's partials call and no file holds, written from their callers.
+// Chart centre: members the chart's partials call and no file holds, written from their callers.
 using System;
 using System.Collections.Generic;
 using System.Drawing;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the crosshair shared between charts, written from its callers (absent from the repository).
+// Chart centre: the crosshair shared between charts, written from its callers (absent from the repository).
 using System;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.PresentationLayer.Plugins;

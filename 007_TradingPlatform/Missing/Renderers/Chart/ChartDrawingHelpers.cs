@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): rounded-rectangle forms the chart's plates and "to begin" button call: the repository's
+// Chart centre: rounded-rectangle forms the chart's plates and "to begin" button call: the repository's
 // rounded-rectangle painter (DrawingHelpers) with all corners rounded; and the trading views' drag start, and a bar
 // time floored to a period.
 using System;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the event-trading renderer subscribes its options' day bars and trades beside their
+// Chart centre: the event-trading renderer subscribes its options' day bars and trades beside their
 // quotes; like a quote (OnNewQuote), each only repaints the chart, which reads the prices again when it draws.
 using TradingPlatform.BusinessLayer;
 

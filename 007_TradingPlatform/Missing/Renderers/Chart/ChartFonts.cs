@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the font sources the chart renderers read and the font set lacks: the family of the
+// Chart centre: the font sources the chart renderers read and the font set lacks: the family of the
 // interface's elements (the set's default family), a provider and the theme's family that hand it out, the plates'
 // font name (Lato; Consolas where the caller asks for it, on Unix) and the platform test the plates pass.
 using System;

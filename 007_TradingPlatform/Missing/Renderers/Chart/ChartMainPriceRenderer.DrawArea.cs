@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the line-type painter the main price renderer's line chart calls for each unbroken run of
+// Chart centre: the line-type painter the main price renderer's line chart calls for each unbroken run of
 // closes (DrawArea) and no file defines; written from its call: the run drawn as a line (Line, DotLine), filled down
 // to the window's bottom under the line (Area: with the solid-price brush, or a gradient from the run's top), its dots
 // (Dot, DotLine: down-bar dots in the down colour), and the hovered point marked.

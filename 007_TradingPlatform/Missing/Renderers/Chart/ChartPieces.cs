@@ -1,4 +1,4 @@
-// Chart centre (h/charta): pieces the chart's renderers, tools and the volume-profile settings name and no file of
+// Chart centre: pieces the chart's renderers, tools and the volume-profile settings name and no file of
 // the repository defines; written from their callers.
 using System;
 using System.Collections.Generic;

@@ -1,7 +1,7 @@
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
     /// <summary>
-    /// The price levels the chart's price-scale menu switches on and off (h/chartb): one flag per level (session,
+    /// The price levels the chart's price-scale menu switches on and off: one flag per level (session,
     /// previous session, week, month, settlement and price limits).
     /// </summary>
     public partial class ChartPriceLevelsRenderer

@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): what the chart's refresh (RefreshChart) asks of its renderers and series after a reload,
+// Chart centre: what the chart's refresh (RefreshChart) asks of its renderers and series after a reload,
 // written from that caller: the drawings' views rebuilt on the new history, the end-of-bar panel moved to it, the
 // main series' cash item events attached again (they were detached when the refresh began).
 using TradingPlatform.PresentationLayer.Plugins;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): small helpers the chart renderers call and no file defines: number formats built from a
+// Chart centre: small helpers the chart renderers call and no file defines: number formats built from a
 // decimals count (NDT), the localization category of balloon hints
 // (TranslationSource), the tools a click can select (IClickSelectableTool), and the spread renderer's marks-only
 // variant (it offers no line-to-current marker).

@@ -1,4 +1,4 @@
-// Chart centre (h/charta): small enums the chart's renderers and tools name and no file of the repository defines
+// Chart centre: small enums the chart's renderers and tools name and no file of the repository defines
 // (members as the callers use them).
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -56,7 +56,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         PriceLine,
         FillSpace,
-        // the VWAP line renderer's and the VWAP drawing's names (h/vwap): one colour, or coloured by direction
+        // the VWAP line renderer's and the VWAP drawing's names: one colour, or coloured by direction
         OneColor = PriceLine,
         Colors = FillSpace
     }

@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): stand-ins for the hidden string holders the chart's core files read (their texts are
+// Chart centre: stand-ins for the hidden string holders the chart's core files read (their texts are
 // absent): each member returns a marker made from its own name; no text is guessed.
 internal static class Category
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the point test the new-tool renderer asks the tools renderer for: a point inside the
+// Chart centre: the point test the new-tool renderer asks the tools renderer for: a point inside the
 // window's client area.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartBE): the setting names the VWAP renderer reads from its base under these names: the visibility
+// Chart centre: the setting names the VWAP renderer reads from its base under these names: the visibility
 // switch is the one VolumeAnalysisBaseRenderer.Settings reads back, the text category the one it localizes with, the
 // general group and base period the settings' own item names; the switch's caption format is a hidden string (marker).
 using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder;

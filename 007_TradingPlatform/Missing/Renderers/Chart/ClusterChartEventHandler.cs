@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the cluster chart's range statistics, absent from the repository; written from the
+// Chart centre: the cluster chart's range statistics, absent from the repository; written from the
 // renderer's calls. The custom colouring scales a level's value against the largest (or, for a negative delta, the
 // smallest) value of its field among the levels of the bars of the same session.
 using System;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the cluster chart's imbalance pieces under the renderer's names, built on the repository's
+// Chart centre: the cluster chart's imbalance pieces under the renderer's names, built on the repository's
 // src/StackedImbalance (settings), src/ImbalanceInfo (the bar's info box) and src/ImbalanceZones (the calculator).
 using System;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the cluster chart renderer's setting names, label texts, alert texts and icon glyphs: a
+// Chart centre: the cluster chart renderer's setting names, label texts, alert texts and icon glyphs: a
 // hidden holder whose texts are absent, so each is a marker made from its own name (no text is guessed). The bar
 // duration's format is the invariant TimeSpan format; the tick chart is the core's tick aggregation.
 using TradingPlatform.BusinessLayer;

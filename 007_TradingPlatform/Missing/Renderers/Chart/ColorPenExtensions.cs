@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the pen of a colour, width and line style as an extension of the colour (the VWAP band's
+// Chart centre: the pen of a colour, width and line style as an extension of the colour (the VWAP band's
 // form of Utils.ProcessPen).
 using System.Drawing;
 using TradingPlatform.BusinessLayer;

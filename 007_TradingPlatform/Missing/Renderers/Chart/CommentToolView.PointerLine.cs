@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the comment's pointer halo, absent from CommentToolView.cs: while the comment is hovered or
+// Chart centre: the comment's pointer halo, absent from CommentToolView.cs: while the comment is hovered or
 // selected, the halo pen runs under its pointer line (anchor to the nearest side of the text box), as the other tools'
 // lines are highlighted.
 using System;

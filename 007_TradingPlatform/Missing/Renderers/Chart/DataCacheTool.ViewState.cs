@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): members of a drawing its views read and write, absent from DataCacheTool.cs.
+// Chart centre: members of a drawing its views read and write, absent from DataCacheTool.cs.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
     public abstract partial class DataCacheTool

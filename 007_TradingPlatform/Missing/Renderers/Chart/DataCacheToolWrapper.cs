@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the shape the chart reads when a pane is removed (RemoveChartWindow): drawings and panes
+// Chart centre: the shape the chart reads when a pane is removed (RemoveChartWindow): drawings and panes
 // hosted by a drawing wrapper carry it as their Handle; drawings related to a pane name it by its index in the
 // wrapper's parameter list, matched on the pane's text. Written from that caller; nothing in this repository hosts
 // drawings in a wrapper, so Handle stays null and a removed pane takes no drawings with it.

@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the diagram renderers the series charts (SeriesChart, XYAxlesChart, the account
+// Chart centre: the diagram renderers the series charts (SeriesChart, XYAxlesChart, the account
 // performance chart) are built on; absent from the repository, written from their callers.
 using System;
 using System.Drawing;
@@ -19,7 +19,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         protected int lineNumber;
 
-        /// <summary>The series line the renderer draws: its points (GetPoints) read the same line (h/accountperf).</summary>
+        /// <summary>The series line the renderer draws: its points (GetPoints) read the same line.</summary>
         public int LineNumber
         {
             get => lineNumber;
@@ -50,7 +50,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>Draws a diagram line as a filled area (the balance change renderers).</summary>
     public class DiagramSolidRenderer : DiagramLineRendererBase
     {
-        /// <summary>The brush the area under the line is filled with (h/chartE: the balance-change renderer sets it per piece).</summary>
+        /// <summary>The brush the area under the line is filled with (the balance-change renderer sets it per piece).</summary>
         protected System.Drawing.Brush solidPriceColorBrush;
 
         public DiagramSolidRenderer()

@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the command the tools renderer runs when a drawing is dragged with Shift held, which no
+// Chart centre: the command the tools renderer runs when a drawing is dragged with Shift held, which no
 // file defines: a copy of the drawing is added where it stands (the drag then moves the original), undoably as any
 // added drawing.
 using System.Drawing;

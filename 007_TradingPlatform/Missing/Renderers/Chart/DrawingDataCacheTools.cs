@@ -1,4 +1,4 @@
-// Chart centre (h/charta): data of two drawing tools whose views are in the repository and whose data classes are
+// Chart centre: data of two drawing tools whose views are in the repository and whose data classes are
 // not (the Gann box, the price marker); written from the views' calls.
 using System.Collections.Generic;
 using System.Drawing;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the setting names and texts the Fibonacci and fillable tools read from their resource holder
+// Chart centre: the setting names and texts the Fibonacci and fillable tools read from their resource holder
 // (the name `Resources` is a namespace in this assembly, so the holder stands here under DrawingResources). Held
 // hidden: each returns a marker made from its own name.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the drawing-settings toolbar's buttons, which ChartDrawingSettingsToolbarRenderer builds
+// Chart centre: the drawing-settings toolbar's buttons, which ChartDrawingSettingsToolbarRenderer builds
 // from the selected drawing's context settings and no file of the repository defines; written from the toolbar's
 // calls: colour buttons (a colour, a pair's two colours; a line's colour is src's LineOptionsColorItem) show their colour and open the drawing's
 // settings; an action button runs its action; a boolean button toggles its setting (drawn active while on); a line's

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the drawing the tool factory (DataCacheTool.Create) makes for DrawingType.HarmonicProfile; absent from
+// Chart centre: the drawing the tool factory (DataCacheTool.Create) makes for DrawingType.HarmonicProfile; absent from
 // the repository. It holds what every drawing holds (its two anchor points, line, symbol and settings) under its type.
 using TradingPlatform.BusinessLayer.Chart;
 

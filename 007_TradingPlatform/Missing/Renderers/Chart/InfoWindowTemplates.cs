@@ -1,6 +1,6 @@
 // Absent from the repository: the info window's template renderers (how the panel follows the mouse), written from
 // InfoWindowRenderer. (The templates that lay out and paint the items, written here before, are the repository's
-// src/ChartInfo components now: h/chartinfo.)
+// src/ChartInfo components now.)
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -36,7 +36,7 @@ internal sealed class TemplateRenderer : InfoWindowTemplateRenderer
 }
 
 /// <summary>A panel attached to the cursor: beside the mouse, inside the window (the cluster chart's
-/// ClusterInfoWindowManager places it; h/chartinfo: it stood here as a written calculator before).</summary>
+/// ClusterInfoWindowManager places it; it stood here as a written calculator before).</summary>
 internal sealed class ShortTemplate : InfoWindowTemplateRenderer
 {
     public ShortTemplate(ChartWindow window) : base(new Cluster.ClusterInfoWindowManager(window))

@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the chart tools translate their setting texts with `.Localized()` and `.localizeTool()`;
+// Chart centre: the chart tools translate their setting texts with `.Localized()` and `.localizeTool()`;
 // the core's string extension is `Localize()` (loc._ of the key), joined here.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         public static string Localized(this string key) => TradingPlatform.BusinessLayer.LocalizationExtensions.Localize(key);
 
-        // the chart's settings texts name their localization context (h/chartC)
+        // the chart's settings texts name their localization context
         public static string Localized(this string key, string context) => TradingPlatform.BusinessLayer.loc._(key, null, context);
 
         public static string localizeTool(this string key) => TradingPlatform.BusinessLayer.LocalizationExtensions.Localize(key);

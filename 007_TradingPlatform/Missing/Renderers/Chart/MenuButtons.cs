@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the small plate buttons the TPO renderer draws on a profile (the merge/split button with its
+// Chart centre: the small plate buttons the TPO renderer draws on a profile (the merge/split button with its
 // menu, the HM toggle) and the cell value of the TPO statistics; absent from the repository, written from callers.
 using System;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the drag state the tool renderer reads under names the class lacks: the index of the point
+// Chart centre: the drag state the tool renderer reads under names the class lacks: the index of the point
 // being dragged (-1: the whole tool moves) and whether the tool is still being created.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

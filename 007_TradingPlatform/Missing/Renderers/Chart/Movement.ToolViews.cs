@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the drag state the tool views read and write, absent from Movement.cs.
+// Chart centre: the drag state the tool views read and write, absent from Movement.cs.
 using System.Drawing;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the POC line's New York time, absent from its file, written from its view's quarterly
+// Chart centre: the POC line's New York time, absent from its file, written from its view's quarterly
 // contract menu: a date's clock time read as New York time (the exchange's), given back in UTC.
 using System;
 

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): pieces the power-trades settings call, absent from the repository; written from their
+// Chart centre: pieces the power-trades settings call, absent from the repository; written from their
 // calls: the kinds of power-trades markers (their items' indexes), the settings' "take this item as that kind and do"
 // helpers, the item's reset, the sound file filter, the settings' hidden texts (markers) and the render items'
 // defaults and templates.

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the setting names of the price-targets tool, absent from its file. The base tool's line
+// Chart centre: the setting names of the price-targets tool, absent from its file. The base tool's line
 // setting is the one its own settings make (Constants.Line); the tool's own names are held hidden: markers.
 using Constants = TradingPlatform.PresentationLayer.Plugins.Constants;
 

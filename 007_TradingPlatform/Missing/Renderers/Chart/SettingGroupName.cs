@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): stand-in for the hidden string holder SettingGroupName (the setting groups' names of the comment tool); its texts are absent,
+// Chart centre: stand-in for the hidden string holder SettingGroupName (the setting groups' names of the comment tool); its texts are absent,
 // so each member returns a marker made from its own name.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the "previous session" side profiles' clock: another clock's time moved by a number of
+// Chart centre: the "previous session" side profiles' clock: another clock's time moved by a number of
 // periods (e.g. one day back), absent from the repository; written from the side profile's calls.
 using System;
 using TradingPlatform.BusinessLayer;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the TPA strategy's names as the chart's tool reads them (the strategy itself is absent from
+// Chart centre: the TPA strategy's names as the chart's tool reads them (the strategy itself is absent from
 // the repository): its name and input names are held hidden, so each returns a marker made from its own name.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the TPA strategy's setting names and texts the tool reads and writes (held hidden in the
+// Chart centre: the TPA strategy's setting names and texts the tool reads and writes (held hidden in the
 // absent strategy): markers made from their own names.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

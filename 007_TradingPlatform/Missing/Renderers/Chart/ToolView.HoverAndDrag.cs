@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the members the tool renderers call on a drawing's view under names its class lacks: the
+// Chart centre: the members the tool renderers call on a drawing's view under names its class lacks: the
 // drag state (MovementInfo, the view's Movement), the hover notifications (enter/leave/hover, the view's hover state
 // kept in its selection), the hover test and the right-click state of the trading overlay.
 using System.Drawing;

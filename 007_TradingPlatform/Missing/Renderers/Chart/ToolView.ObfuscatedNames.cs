@@ -1,4 +1,4 @@
-// Chart leftovers (h/chartrest): the drawing view's state under the names the obfuscated views of src/ (the fixed-range
+// Chart leftovers: the drawing view's state under the names the obfuscated views of src/ (the fixed-range
 // profile's view, the order tool) read: 낒냕냕 is the view's movement, 낒냕낗 its selection; on the movement 낒낣넑 is
 // IsMoving, 낒낣냪 IsCreating (the drawing is being placed), 낒낣났 PrevY.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the placing and selection state the circle and comment views read under the names of
+// Chart centre: the placing and selection state the circle and comment views read under the names of
 // another generation: how many of the tool's points are placed while it is drawn, and the view's selection state.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

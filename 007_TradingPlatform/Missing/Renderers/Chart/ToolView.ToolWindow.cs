@@ -1,4 +1,4 @@
-// Chart centre (h/chartBE): the tool window of a drawing's view, which the "show/hide all objects" command shows again
+// Chart centre: the tool window of a drawing's view, which the "show/hide all objects" command shows again
 // for the selected drawings. The chart's tool window is its drawing-settings toolbar, which serves the one selected
 // view; showing it for a view keeps that view selected, so the toolbar takes it up on the next draw.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

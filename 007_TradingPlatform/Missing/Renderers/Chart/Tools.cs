@@ -1,4 +1,4 @@
-// Chart centre (h/charta): drawing-tool pieces the tools and the chart name and no file of the repository defines
+// Chart centre: drawing-tool pieces the tools and the chart name and no file of the repository defines
 // (written from their callers).
 using System.Drawing;
 using TradingPlatform.BusinessLayer;

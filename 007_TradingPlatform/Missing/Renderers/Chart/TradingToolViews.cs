@@ -1,7 +1,7 @@
-// Chart centre (h/charta): the trading overlay's view of a user's trade, which the trading tools renderer creates and
+// Chart centre: the trading overlay's view of a user's trade, which the trading tools renderer creates and
 // no file of the repository defines; written from the renderer's calls on the TradingToolViewBase contract: a buy/sell
 // marker at its time and price. (The bracket view that stood here is the repository's OrderTools.SlTpTradingTool,
-// joined in Missing/ChartTrading, h/charttrading.)
+// joined in Missing/ChartTrading.)
 using System;
 using System.Collections.Generic;
 using System.Drawing;

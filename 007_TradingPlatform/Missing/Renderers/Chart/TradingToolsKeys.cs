@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): names the trading tools renderer uses and no file defines: the id suffixes of an order's
+// Chart centre: names the trading tools renderer uses and no file defines: the id suffixes of an order's
 // take-profit and stop-loss views (as the bracket view builds its id), the order parameter of a reduce-only order
 // (the name the vendors give the setting) and the plugin that confirms a placement (opened by name; none in the build
 // registers it).

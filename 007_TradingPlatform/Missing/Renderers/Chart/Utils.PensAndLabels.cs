@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the chart utilities' forms the renderers call and the class lacks: a pen of a colour (and
+// Chart centre: the chart utilities' forms the renderers call and the class lacks: a pen of a colour (and
 // width) in a solid line, and a label's rounded background (the repository's rounded-rectangle painter, all corners).
 using System.Drawing;
 using DrawingHelpers;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the VIP analysis drawing, absent from the repository; written from its callers (the tool
+// Chart centre: the VIP analysis drawing, absent from the repository; written from its callers (the tool
 // factory, VipAnalysisChartCommand, 046's VIP analysis panel and volume-analysis bar), on its sibling the week POC line:
 // the POC lines of this and last week and of their days, and as additional ranges those of this and last month. The
 // panel shows it or hides it as a whole (Visible), switches lines on and off and reloads; the weekend days and the

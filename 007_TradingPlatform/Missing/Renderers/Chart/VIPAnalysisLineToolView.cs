@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the view of the VIP analysis drawing (VIPAnalysisDataCacheTool), absent from the repository:
+// Chart centre: the view of the VIP analysis drawing (VIPAnalysisDataCacheTool), absent from the repository:
 // the week POC line's view; a hidden analysis draws nothing and takes no mouse.
 using System.Drawing;
 

@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the vertical line's view, absent from the repository (the alert vertical line derives
+// Chart centre: the vertical line's view, absent from the repository (the alert vertical line derives
 // from it; ToolView creates it for the vertical line tool). Written after the horizontal line's view: a line over the
 // window's height at the point's time, hit-tested along it, with its label drawn at the top.
 using System;

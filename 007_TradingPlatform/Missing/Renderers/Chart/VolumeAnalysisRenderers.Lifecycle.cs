@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the volume-analysis renderers' lifecycle under the names the renderers set calls them by
+// Chart centre: the volume-analysis renderers' lifecycle under the names the renderers set calls them by
 // (reload when shown or when the history or its volume analysis changes, let go of the history's events when hidden,
 // the periodic tick), joined to the members the renderers hold.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

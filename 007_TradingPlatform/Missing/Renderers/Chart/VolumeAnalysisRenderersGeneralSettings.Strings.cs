@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the general volume-analysis settings' names and texts in the hidden string holder `Strings`
+// Chart centre: the general volume-analysis settings' names and texts in the hidden string holder `Strings`
 // (absent from the repository): each member returns a marker made from its own name; no text is guessed. Nested in the
 // settings class, so the holder `Strings` other files of this namespace import (Plugins.Strings) stays as it is.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart

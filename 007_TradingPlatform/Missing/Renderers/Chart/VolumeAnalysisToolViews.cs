@@ -1,6 +1,6 @@
-// Chart centre (h/chartA): the drawings the volume-analysis set asks to reload when the chart's volume-analysis settings
+// Chart centre: the drawings the volume-analysis set asks to reload when the chart's volume-analysis settings
 // change (a VWAP drawing, a step-profile drawing). Written from the one caller: a view of such a drawing reloads its
-// volume data on request. (h/vwap, wave 4: the VWAP drawing's view is the repository's src/DrawingTools/VwapToolView.cs,
+// volume data on request. (the VWAP drawing's view is the repository's src/DrawingTools/VwapToolView.cs,
 // which the caller now names; the VWAPTool written here is gone.)
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -1,5 +1,5 @@
 // Absent from the repository: the VWAP renderer's data extender, its deviation bands and price calculator, written
-// from ChartVwapRenderer and VwapRendererSettings; a deviation band is the settings' STD band. (h/vwap, wave 4: the
+// from ChartVwapRenderer and VwapRendererSettings; a deviation band is the settings' STD band. (the
 // loader, line drawer and forward-extension drawer once written here are gone: the renderer now uses the repository's
 // VwapDataRenderer and 너.VwapForwardExtensions, and the data cache 난.난넌 in Missing/Vwap.)
 using System;
@@ -67,7 +67,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     }
 }
 
-// h/vwap (wave 4): the band is the type the forward extensions name 냣.냣냀 (the settings' name Deviation is joined to it
+// the band is the type the forward extensions name 냣.냣냀 (the settings' name Deviation is joined to it
 // in Missing/Vwap/VwapJoins.cs).
 namespace 냣
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the view of the week's POC line (WeekPOCLineDataCacheTool), absent from the repository:
+// Chart centre: the view of the week's POC line (WeekPOCLineDataCacheTool), absent from the repository:
 // the POC line's view, which draws the tool's own line, and the lines of its periods (days, weeks) across the window,
 // each in its pen with a label of its name, POC price and value as the tool's display switches ask.
 using System;

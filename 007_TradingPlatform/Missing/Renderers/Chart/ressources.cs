@@ -1,4 +1,4 @@
-// Chart centre (h/chartE): the hidden string holder the sessions renderer reads its setting name and caption from
+// Chart centre: the hidden string holder the sessions renderer reads its setting name and caption from
 // (ressources.*); the texts are absent, so each is a marker made from its own name.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {

@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionCo
     /// <summary>
     /// One list (bracket) of the expression container editor: an editor per expression of the list (the first marked as
     /// first), a button that adds an expression and one that removes the whole list. Absent from the repository; written
-    /// from its caller, ExpressionContainerViewController (h/cond). Its template and element ids are markers made from
+    /// from its caller, ExpressionContainerViewController. Its template and element ids are markers made from
     /// their names (the HTML templates are not in the repository).
     /// </summary>
     internal class ExpressionListViewController : TemplateViewController

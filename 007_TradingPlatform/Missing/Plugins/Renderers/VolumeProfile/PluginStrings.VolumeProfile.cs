@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): stand-in for the hidden string holder PluginStrings the profile footprint reads (its
+// Chart centre: stand-in for the hidden string holder PluginStrings the profile footprint reads (its
 // settings groups' names; the texts are absent): each member returns a marker made from its own name.
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the scalable font's fonts of one size (6..12, regular or bold), made once from the raw font
+// Chart centre: the scalable font's fonts of one size (6..12, regular or bold), made once from the raw font
 // and kept until the raw font changes, and its size picked from a cell's width and height.
 using System;
 using System.Drawing;

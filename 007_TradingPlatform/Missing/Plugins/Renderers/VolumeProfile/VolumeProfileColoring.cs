@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the level-colouring framework of the volume profile, the cluster cells and the time
+// Chart centre: the level-colouring framework of the volume profile, the cluster cells and the time
 // histogram (ColoringManager, InfoLevel*ColoringSetting are in the repository and stand on it; the profile's and
 // cluster cells' CustomColoringManager is the repository's VolumeProfileColoring: Missing/VolumeProfile); absent from the repository, written from those callers. A colouring setting holds
 // value levels, each with a colour and an optional alert; a value takes the colour of the highest level it reaches

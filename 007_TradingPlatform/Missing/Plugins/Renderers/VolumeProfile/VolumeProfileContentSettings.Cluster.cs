@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): what the cluster chart reads of a profile content: its extension lines (its misc settings
+// Chart centre: what the cluster chart reads of a profile content: its extension lines (its misc settings
 // when they are extension lines) and its value alerts.
 global using VolumeProfileCustomColoringManager = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.CustomColoringManager;
 using System.Collections.Generic;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the names of the profile content settings the custom profile tool looks up, absent from
+// Chart centre: the names of the profile content settings the custom profile tool looks up, absent from
 // VolumeProfileContentSettings: they are the names the settings are created under (hidden holder: markers).
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
 {

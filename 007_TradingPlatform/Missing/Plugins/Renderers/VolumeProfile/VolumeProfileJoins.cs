@@ -1,4 +1,4 @@
-// Chart centre (h/charta): names the volume-profile and cluster files use for classes the profile's catch-all file
+// Chart centre: names the volume-profile and cluster files use for classes the profile's catch-all file
 // (Plugins/Renderers/VolumeProfile/_.cs) holds under other names: the scaled font (ScalableFont), the value of a
 // level asked for its colours (VolumeValueInfo) and the colours given back (LevelColors).
 global using VolumeAnalysisStyleRequest = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeValueInfo;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the cluster chart hands the profile renderer its bars' imbalance marks (one value, the
+// Chart centre: the cluster chart hands the profile renderer its bars' imbalance marks (one value, the
 // cluster chart's name and the renderer's).
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the volume-analysis helpers the profile, cluster and bar-statistic renderers call by these
+// Chart centre: the volume-analysis helpers the profile, cluster and bar-statistic renderers call by these
 // names, joined to the helpers VolumeProfileUtils holds (a value's text: GetSymbolVolumeDepth; a field's group:
 // GetFieldType).
 using TradingPlatform.BusinessLayer;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartBE): the hidden string holder `Strings` the chart commands read (captions, plugin names and
+// Chart centre: the hidden string holder `Strings` the chart commands read (captions, plugin names and
 // parameter keys; its texts are absent). The commands' own namespace holds it, so every command file finds the same
 // holder: the members Plugins.Strings already holds are read from there, the others return a marker made from their
 // own name; no text is guessed.

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): stand-in for the hidden string holder VolumeAnalysisSettingNames the volume-analysis set reads
+// Chart centre: stand-in for the hidden string holder VolumeAnalysisSettingNames the volume-analysis set reads
 // (setting names and texts; its texts are absent): each member returns a marker made from its own name; no text is guessed.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Localization
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the kinds of a TPO profile's marked levels (TPOChartRenderer), absent from the repository;
+// Chart centre: the kinds of a TPO profile's marked levels (TPOChartRenderer), absent from the repository;
 // members as the renderer names them: value-area high/low and lines, POC, the mid-point, singles, the open and close
 // markers, the initial balance high/low/mid and its extensions (x1…x4, half steps _2).
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO

@@ -26,11 +26,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         internal static VolumeAnalysisSortedItem 낿(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice, bool includeEmptyLevels, double tickSize)
             => Create(data, field, useAbsoluteExtremes, maxPrice, minPrice, includeEmptyLevels, tickSize);
 
-        /// <summary>The levels held (no empty ones), as the DOM's volume-analysis column asks (cols20b).</summary>
+        /// <summary>The levels held (no empty ones), as the DOM's volume-analysis column asks.</summary>
         internal static VolumeAnalysisSortedItem 낿(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice)
             => Create(data, field, useAbsoluteExtremes, maxPrice, minPrice, false, double.NaN);
 
-        /// <summary>The value area's bottom and top level indices (the DOM's volume-analysis column, cols20b).</summary>
+        /// <summary>The value area's bottom and top level indices (the DOM's volume-analysis column).</summary>
         internal 난.난낵 낿(double percent)
         {
             var range = this.result.GetValueInPercent(percent);

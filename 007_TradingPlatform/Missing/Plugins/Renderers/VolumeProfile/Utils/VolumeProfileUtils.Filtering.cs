@@ -1,4 +1,4 @@
-// Chart centre (h/chartBE): which sides of zero a field's values take (the time histogram's alerts word a message by
+// Chart centre: which sides of zero a field's values take (the time histogram's alerts word a message by
 // it): delta fields are signed, volumes and trade counts are not.
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.Utils
 {

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the imbalance enums, absent from the repository; members as their callers name them.
+// Chart centre: the imbalance enums, absent from the repository; members as their callers name them.
 namespace ImbalanceZones
 {
     /// <summary>What a bar's extreme level shows: nothing, volume on both sides (an unfinished auction), no buy volume

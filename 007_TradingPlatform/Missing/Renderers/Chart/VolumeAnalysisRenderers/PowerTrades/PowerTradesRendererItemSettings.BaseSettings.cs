@@ -1,4 +1,4 @@
-// Chart centre (h/charta): the power-trades item settings hold the interval in (fractional) seconds and the zone
+// Chart centre: the power-trades item settings hold the interval in (fractional) seconds and the zone
 // heights as whole ticks; the core's search settings (IPowerTradesBaseSettings, read by 031's processor) take whole
 // seconds and double heights, so they are given here converted.
 using TradingPlatform.BusinessLayer.PowerTrades;

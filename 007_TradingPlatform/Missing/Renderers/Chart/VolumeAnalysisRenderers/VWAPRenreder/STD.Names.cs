@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the VWAP deviation band's setting names (prefixes joined with the band's id) and its
+// Chart centre: the VWAP deviation band's setting names (prefixes joined with the band's id) and its
 // localization context: a hidden holder whose texts are absent, so each returns a marker made from its own name.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder
 {

@@ -244,8 +244,8 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                     // be null.
                     case SettingItemType.Custom:
                         // An action button (SettingItemAction, of the Custom kind) gets the action editor of
-                        // SettingViewControllers, which nothing else creates (h/cond).
-                        // An iconed action (an expression's remove/settings buttons) gets src/_'s icon button (h/edit20).
+                        // SettingViewControllers, which nothing else creates.
+                        // An iconed action (an expression's remove/settings buttons) gets src/_'s icon button.
                         if (customFactory == null && settingItem is SettingItemIconedAction)
                         {
                             result = new 냤.ActionBoardViewController(bindedObject, settingItem, parentId);
@@ -260,7 +260,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
                             throw new System.InvalidOperationException(g.qf.냞냀());
                         result = customFactory(bindedObject, settingItem, parentId);
                         break;
-                    // The hotkeys list (SettingItemHotkeyList) had no case, so no editor was made for it (h/editors).
+                    // The hotkeys list (SettingItemHotkeyList) had no case, so no editor was made for it.
                     case SettingItemType.HotkeyList:
                         result = new 넎.HotkeyListViewController(bindedObject, settingItem, parentId);
                         break;

@@ -12,7 +12,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 /// </summary>
 public class AndrewsPitchforkDataCacheTool : DataCacheTool
 {
-  public override DrawingType Type => DrawingType.AndrewsPitchfork; // was (DrawingType) 9: another enum's number (h/chartrest)
+  public override DrawingType Type => DrawingType.AndrewsPitchfork; // was (DrawingType) 9: another enum's number
 
   public AndrewsPitchforkDataCacheTool()
   {

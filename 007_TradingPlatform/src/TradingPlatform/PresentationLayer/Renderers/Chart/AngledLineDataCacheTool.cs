@@ -15,7 +15,7 @@ public class AngledLineDataCacheTool : DataCacheTool
   /// </summary>
   public AngledLineDataCacheTool.DataFormat dataFormat = AngledLineDataCacheTool.DataFormat.Degree;
 
-  public override DrawingType Type => DrawingType.AngledLine; // was (DrawingType) 45: another enum's number (h/chartrest)
+  public override DrawingType Type => DrawingType.AngledLine; // was (DrawingType) 45: another enum's number
 
   public int Angle { get; set; }
 

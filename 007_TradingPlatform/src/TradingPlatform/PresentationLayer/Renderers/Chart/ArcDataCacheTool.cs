@@ -5,7 +5,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 
 public class ArcDataCacheTool : FillableDataCacheTool
 {
-  public override DrawingType Type => DrawingType.Arc3P; // was (DrawingType) 66: another enum's number (h/chartrest)
+  public override DrawingType Type => DrawingType.Arc3P; // was (DrawingType) 66: another enum's number
 
   /// <summary>
   /// 44 points: the 3 user points plus the 41 additional points declared below.

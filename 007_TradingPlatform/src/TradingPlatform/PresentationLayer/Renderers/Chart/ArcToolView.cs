@@ -19,7 +19,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             get
             {
-                return DrawingType.Arc3P.GetDescription(); // was (DrawingType)66 (h/chartrest)
+                return DrawingType.Arc3P.GetDescription(); // was (DrawingType)66
             }
         }
 

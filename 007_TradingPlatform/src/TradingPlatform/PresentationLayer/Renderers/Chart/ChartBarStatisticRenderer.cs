@@ -91,7 +91,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 			ColumnsSettings[BarStatisticField.VolumeSec] = new ChartBarStatisticRendererColumnSettings { Visible = false };
 			ColumnsSettings[BarStatisticField.BarDuration] = new ChartBarStatisticRendererColumnSettings { Visible = false };
-			// rows the core's volume-analysis fields name otherwise (TradesDelta…) or not at all: seeded by hand too (h/volan)
+			// rows the core's volume-analysis fields name otherwise (TradesDelta…) or not at all: seeded by hand too
 			foreach (var row in new[] { BarStatisticField.DeltaFinish, BarStatisticField.DeltaTrades, BarStatisticField.DeltaTradesPercent, BarStatisticField.MinDeltaPercent, BarStatisticField.MaxDeltaPercent })
 				ColumnsSettings.TryAdd(row, new ChartBarStatisticRendererColumnSettings { Visible = false });
 

@@ -28,7 +28,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     case ModelDataType.ShowAllSession:
                     case ModelDataType.LastDate:
                     case ModelDataType.Aggregation:
-                    case ModelDataType.SymbolAccountInterval: // h/dompanel: the order flow surface panel's history refresh
+                    case ModelDataType.SymbolAccountInterval: // the order flow surface panel's history refresh
                         return true;
                     default:
                         return false;

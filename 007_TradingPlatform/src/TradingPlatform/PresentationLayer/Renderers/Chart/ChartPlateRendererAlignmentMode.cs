@@ -7,7 +7,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         Vertical,
         Horizontal,
-        // the chart's initial value's name (the chart sets Vertical when it is built) (h/chartC)
+        // the chart's initial value's name (the chart sets Vertical when it is built)
         Right = Vertical
     }
 }

@@ -9,7 +9,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         ScaleMarkerWithLine,
         None,
         ScaleMarkerWithLineToCur,
-        // the DOM surface chart's names (h/domsurface): the marker with the bid/ask line, the plain marker
+        // the DOM surface chart's names: the marker with the bid/ask line, the plain marker
         Filled = ScaleMarkerWithLine,
         Simple = ScaleMarker,
     }

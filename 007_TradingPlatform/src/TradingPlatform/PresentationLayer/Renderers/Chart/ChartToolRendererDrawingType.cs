@@ -7,6 +7,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         Background,
         Foreground,
-        BackgroundOver, // drawn over the background, under the bars (h/chartE)
+        BackgroundOver, // drawn over the background, under the bars
     }
 }

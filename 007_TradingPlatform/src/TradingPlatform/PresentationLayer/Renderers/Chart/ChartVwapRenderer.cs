@@ -59,7 +59,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private readonly 너.VwapForwardExtensions vwapForwardExtensionDrawer;
 
         /// <summary>
-        /// Plays the alerts of the VWAP line and bands when the last bar touches them (h/vwap: nothing made them, so the
+        /// Plays the alerts of the VWAP line and bands when the last bar touches them (nothing made them, so the
         /// alerts the settings offer never played).
         /// </summary>
         private readonly 너.VwapAlerts vwapAlerts;

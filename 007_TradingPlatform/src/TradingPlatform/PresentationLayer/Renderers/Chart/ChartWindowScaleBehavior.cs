@@ -23,7 +23,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         [Description("Keep in view")]
         KeepInView = 3,
 
-        // the chart settings' name for the manual (fixed) scale (h/chartC)
+        // the chart settings' name for the manual (fixed) scale
         Fixed = Manual
     }
 }

@@ -6,10 +6,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public enum ColoringScheme
     {
         Side,
-        // the position view's name (h/mobpos20): one colour for each side, not by profit
+        // the position view's name: one colour for each side, not by profit
         Single = Side,
         PnL,
-        // the P&L plate style's name (h/chartrest): coloured by profitability
+        // the P&L plate style's name: coloured by profitability
         Profitability = PnL,
     }
 }

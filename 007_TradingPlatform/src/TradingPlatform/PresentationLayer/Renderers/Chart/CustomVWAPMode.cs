@@ -7,6 +7,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         Anchored,
         CustomRange,
-        TimeInterval = CustomRange, // the VWAP drawing's name (h/vwap): from the left point to the right one
+        TimeInterval = CustomRange, // the VWAP drawing's name: from the left point to the right one
     }
 }

@@ -128,7 +128,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.ABCPattern => new ABCPatternDataCacheTool(),
                 DrawingType.ButterflyGartley => new ButterflyGartleyDataCacheTool(),
                 DrawingType.ProfileFixedRange => new CustomProfileDataCacheTool(),
-                DrawingType.VolumeProfileSimple => new CustomProfileDataCacheTool(), // the tool's own Type (h/chartrest: a saved fixed-range profile was not made again)
+                DrawingType.VolumeProfileSimple => new CustomProfileDataCacheTool(), // the tool's own Type (a saved fixed-range profile was not made again)
                 DrawingType.HistoricalVolatility => new HistoricalVolatilityDataCacheTool(),
                 DrawingType.VolumeProfile => new VolumeProfileDataCacheTool(),
                 DrawingType.PriceTargets => new PriceTargetsDataCacheTool(),
@@ -147,7 +147,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.GaleLines => new GaleLinesDataCacheTool(),
                 DrawingType.TreadLines => new TreadLinesDataCacheTool(),
                 DrawingType.ArcLine => new ArcDataCacheTool(),
-                // the tools' own Types, under which they are saved (h/chartrest: a saved drawing of these was not made again)
+                // the tools' own Types, under which they are saved (a saved drawing of these was not made again)
                 DrawingType.TEXT => new TextDataCacheTool(),
                 DrawingType.TEXT_FIXED => new TextDataCacheTool { IsFixed = true },
                 DrawingType.Fibonacci => new FibonacciRetracementDataCacheTool(),
@@ -157,7 +157,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 DrawingType.Arc3P => new ArcDataCacheTool(),
                 DrawingType.ArrowUp => new UpArrowDataCacheTool(),
                 DrawingType.ArrowDown => new DownArrowDataCacheTool(),
-                // the VWAP drawing the volume-analysis bar creates (h/vwap: no tool was made for it), under both names
+                // the VWAP drawing the volume-analysis bar creates (no tool was made for it), under both names
                 DrawingType.VWAP => new ChartTools.CustomVwapDataCacheTool(),
                 DrawingType.CustomVWAP => new ChartTools.CustomVwapDataCacheTool(),
                 _ => null

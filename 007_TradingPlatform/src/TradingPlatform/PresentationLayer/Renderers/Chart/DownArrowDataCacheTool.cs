@@ -11,7 +11,7 @@ public class DownArrowDataCacheTool : SymbolNoteDataCacheTool
 {
   public const string DOWN_ARROW_MARKER_CODE = "\ue944";
 
-  public override DrawingType Type => DrawingType.ArrowDown; // was (DrawingType) 27: another enum's number (h/chartrest)
+  public override DrawingType Type => DrawingType.ArrowDown; // was (DrawingType) 27: another enum's number
 
   public DownArrowDataCacheTool()
   {

@@ -13,6 +13,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         VisualTrading,
 
         LowPriority,
-        AlertTrackLevel, // an alert line's price marker (h/chartE)
+        AlertTrackLevel, // an alert line's price marker
     }
 }

@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         CustomLabelAndValue,
         LabelAndCustomLabel,
         LabelAndCustomLabelAndValue,
-        // the price levels' names (h/chartE): no label; the value only
+        // the price levels' names: no label; the value only
         None = 100,
         Value = 101,
     }

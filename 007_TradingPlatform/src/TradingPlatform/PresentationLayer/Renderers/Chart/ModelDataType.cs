@@ -19,7 +19,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         CustomTickSize,
         CustomSession,
         ResetOnSessionBoundary,
-        // 046's chart panel (h/chartpanel): items its model-change handler also lists; the model raises none of them
+        // 046's chart panel: items its model-change handler also lists; the model raises none of them
         ChartDrawingType = 100,
         SymbolShift,
         Data,
@@ -29,10 +29,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Background,
         ScreenshotConfig,
         HideDataWhenRefreshChart,
-        // 046's TPO chart panel (h/chartpanel): the history range type it passes at start; the controller applies none
+        // 046's TPO chart panel: the history range type it passes at start; the controller applies none
         // (the TPO chart applies its range from its own settings)
         HistoryAggregationRange,
-        // 046's order flow surface panel (h/dompanel): a history refresh for the same symbol, account and interval
+        // 046's order flow surface panel: a history refresh for the same symbol, account and interval
         SymbolAccountInterval = 200
     }
 }

@@ -7,6 +7,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         SelectedQuantity,
         OneLotQuantity,
-        ActualRiskMoney = SelectedQuantity, // the money metric's name for the selected quantity (h/chartC)
+        ActualRiskMoney = SelectedQuantity, // the money metric's name for the selected quantity
     }
 }

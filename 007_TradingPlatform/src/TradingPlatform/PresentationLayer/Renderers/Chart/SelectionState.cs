@@ -9,6 +9,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Hovered, 
         Selected,
         Created,
-        NoSelected = None, // the tool renderer's name (h/chartE)
+        NoSelected = None, // the tool renderer's name
     }
 }

@@ -346,7 +346,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
       switch (dataCacheTool.Type)
       {
         // Both text types share one view class.
-        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        // the tool's own Type (the view was made only under the tool factory's name, so the drawing had none)
         case DrawingType.TEXT:
         case DrawingType.TEXT_FIXED:
         case DrawingType.Text:
@@ -364,7 +364,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.InfoLine:
           toolView = (ToolView) new InfoLineToolView(dataCacheTool);
           break;
-        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        // the tool's own Type (the view was made only under the tool factory's name, so the drawing had none)
         case DrawingType.GannGridExtention:
         case DrawingType.GannGrid:
           toolView = (ToolView) new GannGridToolView(dataCacheTool);
@@ -402,7 +402,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.FibonacciPriceExpansion:
           toolView = (ToolView) new FibonacciPriceExpansionToolView(dataCacheTool);
           break;
-        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        // the tool's own Type (the view was made only under the tool factory's name, so the drawing had none)
         case DrawingType.Fibonacci:
         case DrawingType.FibonacciRetracement:
           toolView = (ToolView) new FibonacciRetracementToolView(dataCacheTool);
@@ -410,7 +410,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.FibonacciPriceExtension:
           toolView = (ToolView) new FibonacciPriceExtensionToolView(dataCacheTool);
           break;
-        // the tool's own type (h/chartrest: the view was made only for FibonacciPriceExtensionIxvevio, which no tool has)
+        // the tool's own type (the view was made only for FibonacciPriceExtensionIxvevio, which no tool has)
         case DrawingType.IxvevioFibonacciPriceExtension:
         case DrawingType.FibonacciPriceExtensionIxvevio:
           toolView = (ToolView) new IxvevioFibonacciPriceExtensionToolView(dataCacheTool);
@@ -445,7 +445,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.POC:
           toolView = (ToolView) new POCLineToolView(dataCacheTool);
           break;
-        // the VWAP drawing (h/vwap: its view had no case, so the drawing was never shown)
+        // the VWAP drawing (its view had no case, so the drawing was never shown)
         case DrawingType.CustomVWAP:
           toolView = (ToolView) new DrawingTools.VwapToolView(dataCacheTool);
           break;
@@ -455,12 +455,12 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.VIPAnalysis:
           toolView = (ToolView) new VIPAnalysisLineToolView(dataCacheTool);
           break;
-        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        // the tool's own Type (the view was made only under the tool factory's name, so the drawing had none)
         case DrawingType.AlertHorizontalLine:
         case DrawingType.AlertHorizontal:
           toolView = (ToolView) new AlertHorizontalLineToolView(dataCacheTool);
           break;
-        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        // the tool's own Type (the view was made only under the tool factory's name, so the drawing had none)
         case DrawingType.AlertVerticalLine:
         case DrawingType.AlertVertical:
           toolView = (ToolView) new AlertVerticalLineToolView(dataCacheTool);
@@ -493,7 +493,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.ABCPattern:
           toolView = (ToolView) new ABCPaternToolView(dataCacheTool);
           break;
-        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        // the tool's own Type (the view was made only under the tool factory's name, so the drawing had none)
         case DrawingType.Butterfly:
         case DrawingType.ButterflyGartley:
           toolView = (ToolView) new ButterflyGartleyToolView(dataCacheTool);
@@ -510,7 +510,7 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.PriceTargets:
           toolView = (ToolView) new PriceTargetsToolView(dataCacheTool);
           break;
-        // the tool's own Type (h/chartrest: the view was made only under the tool factory's name, so the drawing had none)
+        // the tool's own Type (the view was made only under the tool factory's name, so the drawing had none)
         case DrawingType.TPATool:
         case DrawingType.TPAStrategy:
           toolView = (ToolView) new TPAStrategyToolView(dataCacheTool);
@@ -554,12 +554,12 @@ public abstract partial class ToolView : ILocalizable, IDisposable, IThemeChange
         case DrawingType.Arc3P:
           toolView = (ToolView) new ArcToolView(dataCacheTool);
           break;
-        // the fixed-range volume profile (h/chartrest: it had no view; the tool's own Type is VolumeProfileSimple)
+        // the fixed-range volume profile (it had no view; the tool's own Type is VolumeProfileSimple)
         case DrawingType.ProfileFixedRange:
         case DrawingType.VolumeProfileSimple:
           toolView = (ToolView) new VolumeProfileTools.CustomVolumeProfileToolView(dataCacheTool);
           break;
-        // the retracement move up/down tools the tool factory makes (h/chartrest: they had no view)
+        // the retracement move up/down tools the tool factory makes (they had no view)
         case DrawingType.IxvevioFibonacciRetracementMoveUp:
           toolView = (ToolView) new IxvevioFibonacciMoveUp.IxvevioFibonacciRetracementMoveUpToolView(dataCacheTool);
           break;

@@ -8,11 +8,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Visible, 
         VisibleOnHover,
         Hidden,
-        // the style's selector names (h/chartE): always shown; shown at the left entry; shown with the volume
+        // the style's selector names: always shown; shown at the left entry; shown with the volume
         Always = Visible,
         LeftEntry,
         Volume,
-        // the order tool style's selector names (h/chartrest)
+        // the order tool style's selector names
         always = Visible,
         onlyOnHover = VisibleOnHover,
         never = Hidden,

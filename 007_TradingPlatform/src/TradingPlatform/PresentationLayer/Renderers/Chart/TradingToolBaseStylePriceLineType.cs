@@ -7,7 +7,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     {
         Right,
         LeftRight,
-        // the styles' names (h/chartE): the whole width; the left part
+        // the styles' names: the whole width; the left part
         Full = LeftRight,
         Left,
     }

@@ -10,6 +10,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Offset,
         
         OffsetWithOverlay,
-        Off = None, // the renderer's name (h/chartE)
+        Off = None, // the renderer's name
     }
 }

@@ -11,7 +11,7 @@ public class UpArrowDataCacheTool : SymbolNoteDataCacheTool
 {
   public const string UP_ARROW_MARKER_CODE = "\ue943";
 
-  public override DrawingType Type => DrawingType.ArrowUp; // was (DrawingType) 26: another enum's number (h/chartrest)
+  public override DrawingType Type => DrawingType.ArrowUp; // was (DrawingType) 26: another enum's number
 
   public UpArrowDataCacheTool()
   {

@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
        NoCentering,
        AutoCentering,
        KeepInView,
-       // 046's DOM trader panel (h/domcontrol) names the modes so
+       // 046's DOM trader panel names the modes so
        NoCenter = NoCentering,
        AutoCenter = AutoCentering,
        KeepCenterInView = KeepInView

@@ -34,7 +34,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
         /// MoveStopLimitLimitPrice is last at 21.
         /// </summary>
         MoveStopLimitLimitPrice,
-        // 046's chart panel (h/chartpanel): open the chart's context menu (ChartVisualTrading)
+        // 046's chart panel: open the chart's context menu (ChartVisualTrading)
         ContextMenu = 100
     }
 }

@@ -13,7 +13,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView
         First,
         [Description("Cancel last")]
         Last,
-        // the DOM order columns (h/domcontrol): cancel all at once, in the cancel priority
+        // the DOM order columns: cancel all at once, in the cancel priority
         AllSimultaneously = All
     }
 }

@@ -23,7 +23,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         AbsoluteSum,
         // 046's time and sales: its trade count under a label
         Custom = Number, Count = Number,
-        // the option watchlist (h/optionwatch): summed, its own total formatter weights a group's rows by their quantity
+        // the option watchlist: summed, its own total formatter weights a group's rows by their quantity
         Weighted = Sum,
     }
 }

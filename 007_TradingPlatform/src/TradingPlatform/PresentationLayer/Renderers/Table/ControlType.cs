@@ -41,7 +41,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         NumericSpinner,
         /// <summary>An editable text (the account overview panel's custom name).</summary>
         TextBox,
-        /// <summary>A cell edited in place by its setting (the watchlist's comment cell, h/orders); a value of its own.</summary>
+        /// <summary>A cell edited in place by its setting (the watchlist's comment cell); a value of its own.</summary>
         InPlace = 100,
         /// <summary>An on/off switch (the symbols mapping panel's name).</summary>
         Tumbler = CheckBox,
@@ -49,10 +49,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         LightButton = Button,
         Checkbox = CheckBox, // the copy-trading panel's name (lct)
         NumericTextBox = NumericSpinner, // the option desk's position cells
-        BUTTON = Button, // the trading signals panel's name (046, h/notif)
-        TextButton = Button, // a button with a text or a glyph (the strategies manager's row buttons, h/stratmgr)
+        BUTTON = Button, // the trading signals panel's name (046)
+        TextButton = Button, // a button with a text or a glyph (the strategies manager's row buttons)
         GlyphButton = Button, // 046's backtest results table: a button drawn as its glyph
-        TradingNumeric = NumericSpinner, // the forward curve's custom price cell (h/fwd)
-        HistogramInTextControl = Histogram, // 046's market depth table: a histogram drawn in the cell behind its text (h/domsurface)
+        TradingNumeric = NumericSpinner, // the forward curve's custom price cell
+        HistogramInTextControl = Histogram, // 046's market depth table: a histogram drawn in the cell behind its text
     }
 }

@@ -46,24 +46,24 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         Percentage = Double,
         Count = Int,
         Lexicographically = String,
-        // the positions panel's names (h/orders)
+        // the positions panel's names
         Alphabetical = String,
         Numeral = Double,
-        // the watchlist's names (h/orders)
+        // the watchlist's names
         DateAndTime = DateTime,
         // the symbols mapping panel's name
         Default = String,
-        // the alerts manager's columns that are not sorted by value (h/misc)
+        // the alerts manager's columns that are not sorted by value
         None = String,
         // the option analytics tables' names
         Double2Decimals = Double,
         StringWithCultureIgnore = String,
         DateTimeWithMinute = DateTime,
-        SortableDateTime = DateTime, // the strategies manager's log time (h/stratmgr)
-        // the event trading panel's names (h/bind)
+        SortableDateTime = DateTime, // the strategies manager's log time
+        // the event trading panel's names
         DOUBLE = Double,
         STRING = String,
-        // the account performance statistics' text columns (parameter name, group) (h/accountperf)
+        // the account performance statistics' text columns (parameter name, group)
         Auto = String,
     }
 }

@@ -32,12 +32,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Table
         // the panels' names (confirm red, ignore orange)
         Red = Danger,
         Orange = Warning,
-        // the event trading panel's binary option buttons (h/bind): call as buy, put as sell, an unavailable one plain
+        // the event trading panel's binary option buttons: call as buy, put as sell, an unavailable one plain
         Call = Buy,
         Put = Sell,
         PutDisabled = Default
         ,
-        // the option watchlist's group Buy button (h/optionwatch)
+        // the option watchlist's group Buy button
         Green = Buy
     }
 }

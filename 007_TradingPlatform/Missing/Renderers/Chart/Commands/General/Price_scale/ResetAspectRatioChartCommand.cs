@@ -1,4 +1,4 @@
-// Chart centre (h/chartC): the price scale menu's "reset aspect ratio" command, written from its caller (absent from the
+// Chart centre: the price scale menu's "reset aspect ratio" command, written from its caller (absent from the
 // repository): the locked proportion is taken again from the current scales on the next draw.
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Commands.General.Price_scale
 {

@@ -298,7 +298,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions
         Indicator,
         Operand,
         Parameter,
-        // 046's screener (h/screener): a value operand (one compared with a right operand), which its service sends as Parameter
+        // 046's screener: a value operand (one compared with a right operand), which its service sends as Parameter
         Value = Parameter,
     }
     /// <summary>
@@ -844,7 +844,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition
     {
         IF = 0,
         OR = 1,
-        Entry = IF, // the condition group's name for the first (IF) group (h/cond)
+        Entry = IF, // the condition group's name for the first (IF) group
     }
 }
 namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.ExpressionControllers.Models
@@ -1039,7 +1039,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         ChartWindows,
         None,
         SameSymbolCharts,
-        СhartDescendants, // (with a Cyrillic С, as the cross-hair renderer spells it) the chart's descendant charts (h/chartE)
+        СhartDescendants, // (with a Cyrillic С, as the cross-hair renderer spells it) the chart's descendant charts
     }
     [System.Reflection.Obfuscation(ApplyToMembers=true, Exclude=true)]
     public enum ChartDrawingType

@@ -7,7 +7,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
     {
         Auto,
         Custom,
-        // the heat map renderer's name (h/domsurface): the auto mode, bounds cut off by percent of the measured maximum
+        // the heat map renderer's name: the auto mode, bounds cut off by percent of the measured maximum
         Normalized = Auto,
     }
 }

@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
         Default,
         AggressorFlag,
         TickDirection,
-        // the settings' name (h/domsurface): the default choice, resolved by the symbol's delta calculation
+        // the settings' name: the default choice, resolved by the symbol's delta calculation
         None = Default,
     }
 }

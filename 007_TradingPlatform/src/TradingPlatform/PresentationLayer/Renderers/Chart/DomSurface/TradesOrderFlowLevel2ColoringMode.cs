@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
         Monochrome,
         Bichrome,
         Heatmap,
-        // 046's order flow surface renderer: a two-colour mode drawn fully opaque (no setting offers it; h/domsurface)
+        // 046's order flow surface renderer: a two-colour mode drawn fully opaque (no setting offers it)
         BichromeYellowPink,
     }
 }

@@ -7,6 +7,6 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
     {
         Auto,
         Custom,
-        Automatically = Auto, // 046's DOM surface quick settings' name (h/domsurface)
+        Automatically = Auto, // 046's DOM surface quick settings' name
     }
 }

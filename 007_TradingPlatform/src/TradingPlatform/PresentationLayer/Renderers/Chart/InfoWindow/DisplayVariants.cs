@@ -8,8 +8,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow
         Hidden, 
         SeparateWindow,
         AttachedToCursor,
-        Disabled = Hidden, // the info window renderer's name (h/chartC)
-        // 046's DOM surface panel (h/dompanel): its info window's detailed and compact modes (this renderer keeps its
+        Disabled = Hidden, // the info window renderer's name
+        // 046's DOM surface panel: its info window's detailed and compact modes (this renderer keeps its
         // current template for them); the order flow surface panel's "no info window"
         Detailed = 10,
         Compact,

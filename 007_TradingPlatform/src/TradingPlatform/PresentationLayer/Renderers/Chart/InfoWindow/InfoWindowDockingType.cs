@@ -8,7 +8,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow
         None,
         Top,
         Bottom,
-        // 046's DOM surface panel (h/dompanel): the compact info window docked left (this renderer keeps its template)
+        // 046's DOM surface panel: the compact info window docked left (this renderer keeps its template)
         Left = 10
     }
 }

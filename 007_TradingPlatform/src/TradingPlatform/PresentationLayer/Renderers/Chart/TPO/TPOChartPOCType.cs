@@ -9,7 +9,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         Final,
         Migrating,
         FinalMigrating,
-        // 046's TPO "Show POC" hotkey (h/chartpanel): it toggles between the POC shown (poc) and the price only (price)
+        // 046's TPO "Show POC" hotkey: it toggles between the POC shown (poc) and the price only (price)
         poc = Final,
         price = None
     }

@@ -9,7 +9,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         EndOfCurrentProfile,
         UntilIntersection,
         Ray,
-        // the TPO renderer's name for no lines (h/charta)
+        // the TPO renderer's name for no lines
         Disabled = None
     }
 }

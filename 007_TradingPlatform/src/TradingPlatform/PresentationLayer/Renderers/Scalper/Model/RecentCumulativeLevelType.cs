@@ -14,7 +14,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         Last = 1,
         Ask = 2,
         Bid = 4,
-        // 046's DOM trader panel (h/domcontrol): the recent bid and ask columns together
+        // 046's DOM trader panel: the recent bid and ask columns together
         MaxRecentAskBidCumulative = Ask | Bid
     }
 }

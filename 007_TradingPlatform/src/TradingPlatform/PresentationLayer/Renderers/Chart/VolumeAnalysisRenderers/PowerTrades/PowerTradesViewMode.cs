@@ -22,7 +22,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRender
         [Description("None")]
         None,
 
-        // 046's power trades table panel's names (h/domsurface): both tables, the depth table only, the power trades table only
+        // 046's power trades table panel's names: both tables, the depth table only, the power trades table only
         Both = Full,
         DepthOnly = MarketDepth,
         PowerTradesOnly = TableResult,

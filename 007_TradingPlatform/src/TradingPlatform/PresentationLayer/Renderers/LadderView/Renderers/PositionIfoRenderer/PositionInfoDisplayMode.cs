@@ -17,7 +17,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.LadderView.Renderers.Posit
         DisplayWhenPosition,
         [Description("Hide")]
         Hide,
-        // 046's DOM trader panel (h/domcontrol): never shown
+        // 046's DOM trader panel: never shown
         Never = Hide
     }
 }

@@ -13,9 +13,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.Liqidati
         BidAsk,
         Bid,
         Ask,
-        // cols20: both sides without a separator (ScalperRendererWithTradesProfile shows both then)
+        // both sides without a separator (ScalperRendererWithTradesProfile shows both then)
         Undefined,
-        // 046's DOM trader panel (h/domcontrol): the book changes of both sides
+        // 046's DOM trader panel: the book changes of both sides
         Size = BidAsk
     }
 }
