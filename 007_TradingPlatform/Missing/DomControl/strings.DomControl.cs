@@ -1,5 +1,5 @@
 // DOM control: the DOM control's string holder `strings` (setting names, column names, labels) is
-// absent (a hidden table): each member is a marker made from its own name, as the other holders in Missing/Holders.
+// absent (a hidden table): each member is a marker made from its own name, as the other holders in Missing/Plugins.
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Controls
 {
     internal static class strings

@@ -5,7 +5,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
-using Resources = TradingPlatform.PresentationLayer.Renderers.Toolbar.ResourceStrings; // the holder Resources.Resources (Missing/Holders)
+using Resources = TradingPlatform.PresentationLayer.Renderers.Toolbar.ResourceStrings; // the holder Resources.Resources (Missing/Renderers/Toolbar/ResourceStrings)
 
 namespace TradingPlatform.PresentationLayer.Renderers.Toolbar
 {
