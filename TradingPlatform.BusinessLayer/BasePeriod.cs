@@ -11,13 +11,13 @@ public enum BasePeriod
     Week,
     Month,
     Year,
-    // the chart series' names (h/chartE): range bars, a session's bar, a custom (user-set) aggregation
+    // the chart series' names: range bars, a session's bar, a custom (user-set) aggregation
     Range = 100,
     Session = 101,
     Custom = 102,
-    // the TPO chart's separators (h/chartBE): the bound below which a profile period shows session separators
+    // the TPO chart's separators: the bound below which a profile period shows session separators
     Min4 = 103,
-    // 046's time frame screen (h/chartpanel): the unit below a second; below Second in order, as its callers compare
+    // 046's time frame screen: the unit below a second; below Second in order, as its callers compare
     Millisecond = -1,
-    Hours2 = 104, // 046's screener (h/screener): the 2-hour period its operands' period settings leave out
+    Hours2 = 104, // 046's screener: the 2-hour period its operands' period settings leave out
 }

@@ -10,23 +10,23 @@ public enum BusinessObjectState
     Fine = Real,
     Fabricated = Fake, // the heat map's name for a stand-in symbol made from saved info, not a connection's
     Disconnected,
-    // 046's Trading Simulator panel's name (h/sim)
+    // 046's Trading Simulator panel's name
     Active = Real,
     // a symbol whose trading is off (the option positions panel disables adding its underlier)
     TradingDisabled = 100,
-    // the chart's names (h/chartC): a symbol complete with its own data; a removed object
+    // the chart's names: a symbol complete with its own data; a removed object
     Complete = 5,
     Removed = Deleted,
-    // the chart renderers' names (h/chartE): a symbol of a live connection; one no longer served
+    // the chart renderers' names: a symbol of a live connection; one no longer served
     Connected = Real,
     Closed = Deleted,
-    // the TPO chart's names (h/chartb): a symbol being removed, a symbol still being built
+    // the TPO chart's names: a symbol being removed, a symbol still being built
     PendingDelete = 50,
     Building = 51,
-    // 046's backtest panel (h/backtest): a symbol of a live connection (only those get fee parameters); a hidden symbol,
+    // 046's backtest panel: a symbol of a live connection (only those get fee parameters); a hidden symbol,
     // never offered as the strategy's symbol (nothing here hides one)
     Fair = Real,
     Hidden = 202,
-    Fictitious = Fake, // 046's event trading panel: a stand-in symbol (h/bind)
-    Deleting = PendingDelete, // the DOM surface's book provider: a symbol being removed (h/domsurface)
+    Fictitious = Fake, // 046's event trading panel: a stand-in symbol
+    Deleting = PendingDelete, // the DOM surface's book provider: a symbol being removed
 }

@@ -5,7 +5,7 @@ public enum CloseOrderType
 {
     StopLoss,
     TakeProfit,
-    SL = StopLoss, // the orders panel's names (h/orders)
+    SL = StopLoss, // the orders panel's names
     TP = TakeProfit,
-    Sl = StopLoss, // the chart's cancel-bracket command's name (h/chartb)
+    Sl = StopLoss, // the chart's cancel-bracket command's name
 }

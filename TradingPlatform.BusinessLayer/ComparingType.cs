@@ -48,7 +48,7 @@ public enum ComparingType
     DateTimeType = DateTime,
     INT = Integer,
     Comparable = Double,
-    // the watchlist's indicator label kinds (h/orders): Default is told apart from String there
+    // the watchlist's indicator label kinds: Default is told apart from String there
     Default = 107,
     BigInteger = Long,
     DateAndTime = DateTime,

@@ -28,17 +28,17 @@ public enum ConnectionDependencyBehavior
     AnyConnection = NonNull,
     /// <summary>Needs any one connection established (the account overview panel).</summary>
     RequireAtLeastOneConnected = Total,
-    // 046's Market Replay / Trading Simulator panels: the listed connections (h/sim)
+    // 046's Market Replay / Trading Simulator panels: the listed connections
     OnlyOnePluginInstance = NonNull,
     ActiveConnectionsOnlyForStart = NonNull,
     Disable = None, // the copy-trading panel's name (lct)
-    DependOn = NonNull, // 046's sessions manager: the listed connections (h/sessions)
-    AllCases = NonNull, // risk: the risk panel's name (its assignments' connections, every state change)
+    DependOn = NonNull, // 046's sessions manager: the listed connections
+    AllCases = NonNull, // the risk panel's name (its assignments' connections, every state change)
     /// <summary>Depends on the listed connections, any of them (046's backtest panel: its symbols' connections).</summary>
     OneOrMore = NonNull,
     /// <summary>Independent of the listed connections (046's option watchlist: its paper legs' connections).</summary>
     ExcludeConnections = 20,
-    DetachFromAll = NonNull, // 046's chart panel: its symbols' and their history symbols' connections (h/chartpanel)
+    DetachFromAll = NonNull, // 046's chart panel: its symbols' and their history symbols' connections
 }
 
 /// <summary>Which connections an object depends on: none, all, or the listed ones.</summary>

@@ -6,7 +6,7 @@ public enum ConnectionStateObserverPriority
     Low = 0,
     Normal = 5,
     High = 10,
-    // 046's Trading Simulator panel's name (h/sim)
+    // 046's Trading Simulator panel's name
     Medium = Normal,
     // the news panel's name
     MEDIUM = Normal,

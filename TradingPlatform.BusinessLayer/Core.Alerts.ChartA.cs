@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace TradingPlatform.BusinessLayer
 {
-    // The chart's alerts with their source (h/chartA).
+    // The chart's alerts with their source.
     public sealed partial class Core
     {
         /// <summary>Raises an alert with its text, symbol and connection, named by the source that raised it (the text

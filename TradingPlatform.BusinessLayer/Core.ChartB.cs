@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer
 {
     /// <summary>
-    /// The names the TPO chart asks the core for (h/chartb): the licence rules of the TPO and volume-analysis charts,
+    /// The names the TPO chart asks the core for: the licence rules of the TPO and volume-analysis charts,
     /// the texts shown while the licence refuses them, the saved vertical-scale bounds' setting names, the font the
     /// chart's notices use. Their texts are hidden: each is a marker made from its own name.
     /// </summary>

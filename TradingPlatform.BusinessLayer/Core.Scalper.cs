@@ -3,7 +3,7 @@ using System.Globalization;
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>
-/// The ladder's position info (h/scalper) asks the core for its label keys (Language), the language it shows them in
+/// The ladder's position info asks the core for its label keys (Language), the language it shows them in
 /// (Languages), the default font and number shortening for values wider than their tile.
 /// </summary>
 public sealed partial class Core

@@ -12,8 +12,8 @@ public enum DatePickerFormat
     DateOnly = Date,
     /// <summary>A time of day (046's sessions manager: session open and close; the risk rules' time pickers).</summary>
     Time = ShortTime,
-    /// <summary>A date and time (the forward curve's expiry date picker, h/fwd).</summary>
+    /// <summary>A date and time (the forward curve's expiry date picker).</summary>
     UTC = DateAndTime,
-    /// <summary>A date and time with seconds (the VWAP drawing's range pickers, h/vwap).</summary>
+    /// <summary>A date and time with seconds (the VWAP drawing's range pickers).</summary>
     DateTimeLong = DateAndTimeSeconds,
 }

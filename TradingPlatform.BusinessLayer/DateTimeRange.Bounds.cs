@@ -14,7 +14,7 @@ public enum DateTimeRangeType
     AbsolutePeriod = Custom,
     RelativeStart = Current,
     RelativeEnd = Backward,
-    // the chart tools' names (h/charta)
+    // the chart tools' names
     LastTimeRange = Backward,
     BackInTime = Backward,
     CurrentTime = Current,
@@ -24,11 +24,11 @@ public enum DateTimeRangeType
     // the copy-trading panel's logs ranges (lct): the calendar period holding now; a period back from now
     Relative = Current,
     Absolute = Backward,
-    // the chart model's range "none": the last deals only, no period back (h/chartE)
+    // the chart model's range "none": the last deals only, no period back
     LastDeals = 50,
-    // the week POC line's range: the calendar week holding now (it reads only the week's start) (h/chartD)
+    // the week POC line's range: the calendar week holding now (it reads only the week's start)
     NextCalendarInterval = Current,
-    // the account performance panel's names: a period back from now ("Last 7 Days", "Last Month") (h/accountperf)
+    // the account performance panel's names: a period back from now ("Last 7 Days", "Last Month")
     Actual = Backward,
     // the DOM sessions' ranges (007 Plugins/Shared/DomSessions): a period back from now; the calendar period holding now
     Continuous = Backward,
@@ -36,7 +36,7 @@ public enum DateTimeRangeType
     // the DOM volume-analysis column's ranges (007 src/_/VolumeAnalysisRenderer.cs): a period back from now; the trading session holding now
     Last = Backward,
     CurrentTradingSession = 51,
-    // the DOM volume-profile table's default: the calendar period holding now, from its start on (cols20b)
+    // the DOM volume-profile table's default: the calendar period holding now, from its start on
     Forward = Current,
 }
 

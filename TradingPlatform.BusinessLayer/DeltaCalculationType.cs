@@ -25,13 +25,13 @@ public enum DeltaCalculationType
     /// <summary>Delta by the quote's tick direction: up-ticks buy, down-ticks sell (031's power trades).</summary>
     Quote = TickDirection,
     BlackScholes = 500,
-    // the volume-analysis files' names (h/chartA): delta by the trades' bid/ask (aggressor) side, or intraday by the tick direction
+    // the volume-analysis files' names: delta by the trades' bid/ask (aggressor) side, or intraday by the tick direction
     BidAsk = AggressorFlag,
     IntraDay = TickDirection,
-    // the DOM surface's names (h/domsurface): delta from tick data (the aggressor flag), from quotes (the tick direction)
+    // the DOM surface's names: delta from tick data (the aggressor flag), from quotes (the tick direction)
     TickData = AggressorFlag,
     Quotes = TickDirection,
-    // the DOM model's recent cumulative levels (h/volprofile): delta by the aggressor flag, or by the tick direction
+    // the DOM model's recent cumulative levels: delta by the aggressor flag, or by the tick direction
     Aggressor = AggressorFlag,
     Tick = TickDirection,
 }

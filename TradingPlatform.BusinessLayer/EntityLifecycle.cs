@@ -13,7 +13,7 @@ public enum EntityLifecycle
     Removable,
     /// <summary>An entity about to be removed (its users let go of it).</summary>
     Removing,
-    // the alerts manager's names (046, h/misc)
+    // the alerts manager's names (046)
     New = Added,
     Delete = Removed,
 }

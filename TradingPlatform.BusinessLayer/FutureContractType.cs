@@ -32,7 +32,7 @@ public enum FutureContractType
     WeekFuture = 602,
     // names 035's QUAREVIA vendor uses
     Active = Definite,
-    Quarterly = 700, // the POC line's quarterly contracts (h/chartD)
+    Quarterly = 700, // the POC line's quarterly contracts
     Futures = Definite, // 022's COIN-M dated contracts
     // names 035's Welteno vendor uses: a commodity outright; a plain contract
     Commodity = Outright,

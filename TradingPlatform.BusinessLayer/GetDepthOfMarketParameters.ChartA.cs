@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer
 {
-    // The chart's power trades ask the book for its first levels (h/chartA).
+    // The chart's power trades ask the book for its first levels.
     public partial class GetDepthOfMarketParameters
     {
         public GetLevel2ItemsParameters GetLevel2ItemsParameters { get; set; }
@@ -19,11 +19,11 @@ namespace TradingPlatform.BusinessLayer
     {
         None,
         ByPriceLVL = None,
-        // the DOM surface's book provider (h/domsurface): grouped by a price step, or by a step of ticks (CustomTickSize is the step in price either way)
+        // the DOM surface's book provider: grouped by a price step, or by a step of ticks (CustomTickSize is the step in price either way)
         PriceBased,
         TickBased,
         ByPrice = PriceBased, // 046's order flow surface renderer
-        Exact = None, // the DOM ladder model (h/scalper): the book's own price levels
+        Exact = None, // the DOM ladder model: the book's own price levels
     }
 
     public partial class DepthOfMarket

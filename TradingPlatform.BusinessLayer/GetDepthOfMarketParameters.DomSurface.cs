@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer
 {
-    // The DOM surface's processor asks the book for a number of levels, grouped by a custom tick size (h/dom).
+    // The DOM surface's processor asks the book for a number of levels, grouped by a custom tick size.
     public partial class GetLevel2ItemsParameters
     {
         /// <summary>A step to group the levels by (NaN: the book's own price levels).</summary>

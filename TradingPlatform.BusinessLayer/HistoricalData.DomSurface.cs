@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>
-/// A history that grows live through a history processor (h/dom: the DOM surface's history): made from a request, it
+/// A history that grows live through a history processor (the DOM surface's history): made from a request, it
 /// starts empty; Reload makes the processor (CreateHistoryProcessor), joins its new items (AddNewItem) and follows the
 /// symbol's quotes and trades (SubscribeSymbol) into it (ProcessQuote/ProcessLast).
 /// </summary>

@@ -37,7 +37,7 @@ namespace TradingPlatform.BusinessLayer
     {
         /// <summary>The aggregation the vendor serves as it is (this one), or null where its history is built from
         /// another: the vendor's metadata lists the aggregation's kind, and for time and tick bars its period and
-        /// history type (h/chartE: the chart model picks a history type the vendor serves).</summary>
+        /// history type (the chart model picks a history type the vendor serves).</summary>
         public virtual HistoryAggregation GetAggregationToDirectDownload(HistoryMetadata metadata, ISessionsContainer sessionsContainer, NewBarOnSessionBoundaryType newBarOnSessionBoundary)
         {
             if (metadata == null || metadata.AllowedAggregations == null || !metadata.AllowedAggregations.Contains(this.Name))

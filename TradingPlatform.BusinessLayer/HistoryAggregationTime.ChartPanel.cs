@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>
-/// The time bars' period as the aggregation's one setting "Period" (h/chartpanel): 046's time frame screen edits a time
+/// The time bars' period as the aggregation's one setting "Period": 046's time frame screen edits a time
 /// aggregation through its settings and hands back the changed item; the chart model saves its aggregation's settings
 /// and restores them onto a copy of the registry's time aggregation (otherwise every restored chart fell back to 1 min).
 /// </summary>

@@ -2,7 +2,7 @@ namespace TradingPlatform.BusinessLayer
 {
     public partial class HistoryRequestParameters
     {
-        /// <summary>Whether items outside the sessions are left out of the history (h/chartE: a chart showing only its
+        /// <summary>Whether items outside the sessions are left out of the history (a chart showing only its
         /// sessions).</summary>
         public bool ExcludeOutOfSession { get; set; }
     }

@@ -23,16 +23,16 @@ public enum HistoryType
     DOM_Quotes = BidAsk, // the CSV import's name for quotes history
     // names 035's QUAREVIA vendor uses
     Quote = BidAsk,
-    // 007's simulation controls' names (h/sim)
+    // 007's simulation controls' names
     Trades = Last,
     OpenInterest = 8,
-    // the chart centre's names (h/chartC): trades history, a symbol's quotes as market depth, the bid/ask midpoint
+    // the chart centre's names: trades history, a symbol's quotes as market depth, the bid/ask midpoint
     LastAndVolume = Last,
     MarketDepth = 9,
     BidAskAverage = Midpoint,
-    Depth = 11, // the alert lines' market-depth charts (h/chartD); its own value: the alert maps it apart from MarketDepth
-    News = 10, // the alert lines' news charts (h/chartD)
-    AskBid = BidAsk, // the chart alerts' name (h/chartE)
-    // the TPO chart's name (h/chartb)
+    Depth = 11, // the alert lines' market-depth charts; its own value: the alert maps it apart from MarketDepth
+    News = 10, // the alert lines' news charts
+    AskBid = BidAsk, // the chart alerts' name
+    // the TPO chart's name
     UpDown = 120,
 }

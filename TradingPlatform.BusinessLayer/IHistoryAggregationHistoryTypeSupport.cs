@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>An aggregation whose price stream (history type) can be changed after it is made (h/chartE: the chart
+/// <summary>An aggregation whose price stream (history type) can be changed after it is made (the chart
 /// model switches it to one the symbol's history metadata allows).</summary>
 public interface IHistoryAggregationHistoryTypeSupport
 {

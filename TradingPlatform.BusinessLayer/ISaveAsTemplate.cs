@@ -11,7 +11,7 @@ public interface ISaveAsTemplate
     void RenameTemplate(IChartObjectTemplate template);
     void RemoveTemplate(IChartObjectTemplate template);
 
-    /// <summary>The settings saved as a template (h/chartinfo: the template managers read them); an object that names none gives its
+    /// <summary>The settings saved as a template (the template managers read them); an object that names none gives its
     /// current settings.</summary>
     System.Collections.Generic.IList<SettingItem> DefaultSetting => (this as ICustomizable)?.Settings;
 }

@@ -5,7 +5,7 @@ public interface ISetAsDefault
 {
     void SetAsDefault();
 
-    /// <summary>The settings stored as the default (h/chartinfo: the template managers read them); an object that names none gives its
+    /// <summary>The settings stored as the default (the template managers read them); an object that names none gives its
     /// current settings.</summary>
     System.Collections.Generic.IList<SettingItem> DefaultSetting => (this as ICustomizable)?.Settings;
 }

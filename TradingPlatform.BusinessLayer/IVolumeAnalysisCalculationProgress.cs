@@ -22,6 +22,6 @@ public interface IVolumeAnalysisCalculationProgress
     /// <summary>Waits until the calculation ends or the token is cancelled.</summary>
     void Wait(CancellationToken token);
 
-    /// <summary>How far the calculation has come, 0 to 100 (046's price statistic panel, h/tpo).</summary>
+    /// <summary>How far the calculation has come, 0 to 100 (046's price statistic panel).</summary>
     int ProgressPercent { get; }
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
 /// <summary>
-/// Which book a depth request asks for where the exchange also quotes implied prices (h/ladder: the ladder's book-type
+/// Which book a depth request asks for where the exchange also quotes implied prices (the ladder's book-type
 /// selector and its level-2 request): None (the plain book), the outright orders only, the implied only, or both.
 /// </summary>
 public enum ImplicitOrderBookType

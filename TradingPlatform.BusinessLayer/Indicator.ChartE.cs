@@ -8,7 +8,7 @@ namespace TradingPlatform.BusinessLayer
         private readonly Dictionary<System.DateTime, IndicatorBarAppearance> barAppearances = new Dictionary<System.DateTime, IndicatorBarAppearance>();
 
         /// <summary>Colours a bar of the chart's main series (offset from the newest bar); empty colours keep the
-        /// series' own (h/chartE: the chart's cash item series asks each indicator for its bars).</summary>
+        /// series' own (the chart's cash item series asks each indicator for its bars).</summary>
         public void SetBarColor(Color barColor, Color borderColor = default, Color wickColor = default, int offset = 0)
         {
             lock (this.barAppearances)

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-// The DOM surface's book panel reads each level's running size and its side's share of the book (h/domsurface).
+// The DOM surface's book panel reads each level's running size and its side's share of the book.
 public partial class Level2Item
 {
     /// <summary>The sizes of this level and of all better levels of its side (NaN unless asked for).</summary>

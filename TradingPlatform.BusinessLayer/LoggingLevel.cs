@@ -24,7 +24,7 @@ public enum LoggingLevel
     OrderFill,
     Strategy,
     Helpers,
-    UI, // the chart trading tools' messages to the user (h/chartE)
-    Ok, // a step that succeeded (the strategies manager's log shows it in the success colour, h/stratmgr)
-    Medium = Warning, // 046's backtest panel: a result folder it can't read (h/backtest)
+    UI, // the chart trading tools' messages to the user
+    Ok, // a step that succeeded (the strategies manager's log shows it in the success colour)
+    Medium = Warning, // 046's backtest panel: a result folder it can't read
 }

@@ -5,8 +5,8 @@ public enum MultipleRelationCondition
 {
     And,
     Or,
-    // 007's simulation controls' name (h/sim)
+    // 007's simulation controls' name
     All = And,
-    // 007's P&L plate style (h/chartrest)
+    // 007's P&L plate style
     AND = And,
 }

@@ -8,7 +8,7 @@ public enum NativeAlignment
     Right,
     /// <summary>No alignment of its own (a table column's unlisted content alignment).</summary>
     Any,
-    // the chart price levels' names (h/chartE)
+    // the chart price levels' names
     Near = Left,
     Far = Right,
 }

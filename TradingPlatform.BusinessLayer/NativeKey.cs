@@ -25,5 +25,5 @@ public enum NativeKey
     Next = PageDown,
     ControlLeft = LeftCtrl,
     ControlRight = RightCtrl,
-    s = S, // the watchlist's save hotkey (h/orders)
+    s = S, // the watchlist's save hotkey
 }

@@ -32,7 +32,7 @@ public enum NettingType
     Undefined = Default,
     /// <summary>No netting rule given (the details panels' name).</summary>
     None = Default,
-    // the netting modes 007's simulation controls offer for a replayed symbol (h/sim)
+    // the netting modes 007's simulation controls offer for a replayed symbol
     Position_Immediate = 130,
     Account_Immediate = 131,
     Account = 132,
@@ -40,11 +40,11 @@ public enum NettingType
     // the copy-trading panel's names (lct): one net position, an opposite order reduces it
     NetOpposite = OnePosition,
     NetOppositeTarget = OnePosition,
-    // the chart's break-even command's name (h/chartb)
+    // the chart's break-even command's name
     PartialNetting = 140,
-    // the scalper position info (h/scalper): netting off, long and short legs side by side
+    // the scalper position info: netting off, long and short legs side by side
     Off = MultiPosition,
-    // 023's WOO X trading vendor (h/wooxtrade): one-way mode nets per symbol, hedge mode keeps a position per side
+    // 023's WOO X trading vendor: one-way mode nets per symbol, hedge mode keeps a position per side
     OnePositionPerSymbol = OnePosition,
     OnePositionPerSide = MultiPosition,
     // 022's futures position mode selector: hedge mode (long and short positions of a symbol side by side)

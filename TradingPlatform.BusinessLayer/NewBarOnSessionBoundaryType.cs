@@ -5,7 +5,7 @@ public enum NewBarOnSessionBoundaryType
 {
     None,
     SessionBoundary,
-    OnSessionChange = SessionBoundary, // the chart model's name (h/chartE)
-    // the TPO chart's name (h/chartb)
+    OnSessionChange = SessionBoundary, // the chart model's name
+    // the TPO chart's name
     Close = 10,
 }

@@ -16,5 +16,5 @@ public enum OrderStatus
     Unknown = Unspecified,
     PartlyFilled = PartiallyFilled,
     PartialFilled = PartiallyFilled, // the copy-trading panel's name (lct)
-    Created = Opened, // the notification center's name (046, h/notif)
+    Created = Opened, // the notification center's name (046)
 }

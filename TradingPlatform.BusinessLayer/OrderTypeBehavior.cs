@@ -11,8 +11,8 @@ public enum OrderTypeBehavior
 
     /// <summary>The plain order of one-click panels (no price given): a market order.</summary>
     Regular = Market,
-    TrailingOrder = TrailingStop, // the positions panel's name (h/orders)
-    MarketOrder = Market, // the trading signals panel's name (046, h/notif)
+    TrailingOrder = TrailingStop, // the positions panel's name
+    MarketOrder = Market, // the trading signals panel's name (046)
     /// <summary>An order held until a price triggers it (the copy-trading panel, lct); a kind of its own.</summary>
     TriggerByPrice = 10,
     // the option analytics panels' kinds (no vendor here sends them; their price is not shown)

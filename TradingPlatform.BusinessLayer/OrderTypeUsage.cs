@@ -20,8 +20,8 @@ public enum OrderTypeUsage
     TPnSL = Position,
     Trading = Order,
     CreateOrder = Order,
-    SLTP = Position, // the orders panel's name for order types that can close a position (h/orders)
-    // the chart trading tools' names (h/charta)
+    SLTP = Position, // the orders panel's name for order types that can close a position
+    // the chart trading tools' names
     Brackets = Position,
     Create = Order, // the copy-trading panel's name (lct)
     Manual = Order, // the ladder's SL tool (src/_, ladder20): an order type the user places by hand

@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer
 {
     public partial class PaintChartEventArgs
     {
-        /// <summary>The chart's paint of indicators (h/chartE): with the mouse position over the chart.</summary>
+        /// <summary>The chart's paint of indicators: with the mouse position over the chart.</summary>
         public PaintChartEventArgs(Graphics graphics, Rectangle rectangle, Point mouseLocation, int windowIndex)
             : this(graphics, rectangle, windowIndex)
         {

@@ -30,10 +30,10 @@ public enum PriceType
     /// <summary>The item's weight where it carries no volume (e.g. index or mark items).</summary>
     Weight,
     FundingRates = FundingRate,
-    ChartPrice = 400, // the alert lines: the price the chart shows (h/chartD)
-    StartPrice = 401, // the alert lines: the price at the line's start (h/chartD)
-    MidPoint = 402, // the alert lines: the bid/ask midpoint (h/chartD)
-    // the chart series' name (h/chartE): volume in US dollars
+    ChartPrice = 400, // the alert lines: the price the chart shows
+    StartPrice = 401, // the alert lines: the price at the line's start
+    MidPoint = 402, // the alert lines: the bid/ask midpoint
+    // the chart series' name: volume in US dollars
     VolumeUSD = 100,
-    Delta = 410, // the chart ruler's delta (h/chartC): buy minus sell volume of the bar's volume analysis
+    Delta = 410, // the chart ruler's delta: buy minus sell volume of the bar's volume analysis
 }

@@ -20,5 +20,5 @@ public enum RequestType
     // the name 035's QUAREVIA order types use
     NewOrder = PlaceOrder,
     UpdateOrder = ModifyOrder, // the copy-trading panel's name (lct)
-    Place = PlaceOrder, // the chart trading tools' name (h/chartE)
+    Place = PlaceOrder, // the chart trading tools' name
 }

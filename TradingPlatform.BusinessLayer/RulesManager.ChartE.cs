@@ -3,7 +3,7 @@ namespace TradingPlatform.BusinessLayer
     public sealed partial class RulesManager
     {
         /// <summary>Whether an operation is allowed for the account and symbol: the rule named after the operation
-        /// (h/chartE: the chart's trading overlay asks by operation).</summary>
+        /// (the chart's trading overlay asks by operation).</summary>
         public RuleCheckResult IsAllowed(TradingOperation operation, Account account, Symbol symbol = null)
             => this.IsAllowed(operation?.Name ?? nameof(TradingOperation.None), account, symbol);
     }

@@ -3,7 +3,7 @@ namespace TradingPlatform.BusinessLayer;
 public sealed partial class RulesManager
 {
     /// <summary>
-    /// The number the vendor of the connection set for the rule (h/optmain: the option analytics panel's default strike
+    /// The number the vendor of the connection set for the rule (the option analytics panel's default strike
     /// count); -1 where the rule isn't set or isn't a number.
     /// </summary>
     public int GetIntValue(string ruleName, string connectionId)

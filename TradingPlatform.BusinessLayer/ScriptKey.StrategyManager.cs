@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-// 046's strategies manager panel (h/stratmgr): strategy templates are kept under the strategy's name, and their saved
+// 046's strategies manager panel: strategy templates are kept under the strategy's name, and their saved
 // key is read from a string setting.
 public sealed partial class ScriptKey
 {

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>Session tests by time of day (h/chartE: the chart's session separators): the sessions' open and close
+/// <summary>Session tests by time of day (the chart's session separators): the sessions' open and close
 /// times are times of day in UTC.</summary>
 public static class SessionTimeExtensions
 {

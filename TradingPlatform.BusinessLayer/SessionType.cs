@@ -16,6 +16,6 @@ public enum SessionType
     // names 035's QUAREVIA vendor uses
     RegularMarket = Main,
     AfterMarket = PostMarket,
-    // 046's sessions manager: a new session is an exchange (main) session (h/sessions)
+    // 046's sessions manager: a new session is an exchange (main) session
     Exchange = Main,
 }

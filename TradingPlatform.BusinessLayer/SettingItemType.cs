@@ -16,7 +16,7 @@ public enum SettingItemType
     QuickButtons,
     /// <summary>A number with a link beside it (<see cref="SettingItemDoubleWithLink"/>).</summary>
     DoubleWithLink,
-    // the chart overlays' names (h/chartE)
+    // the chart overlays' names
     Bool = Boolean,
     Enum = Selector,
 }

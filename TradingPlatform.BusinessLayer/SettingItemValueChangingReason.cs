@@ -17,10 +17,10 @@ public enum SettingItemValueChangingReason
     Deserialization = Populating,
     /// <summary>The panel's factory default (not a value the user saved).</summary>
     Default = 100,
-    Manually = UserInput, // the watchlist's name (h/orders)
-    // the chart files' name (h/charta)
+    Manually = UserInput, // the watchlist's name
+    // the chart files' name
     Programmatically = Populating,
     WithRecalculate = 200,
-    Manual = UserInput, // the stacked-imbalance settings: changed by hand (h/chartA) // the VWAP settings: a change that asks for the values to be calculated again (h/chartA)
+    Manual = UserInput, // the stacked-imbalance settings: changed by hand // the VWAP settings: a change that asks for the values to be calculated again
     Slider = 21, // an order form's balance percent slider (006's balance calculator)
 }

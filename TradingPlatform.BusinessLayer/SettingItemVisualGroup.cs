@@ -38,7 +38,7 @@ public enum SettingsGroupCollapseBehaviour
     TwoColumnCollapsed,
     // the option strategies screen: a group the icon click does not open/close
     MultipleMode = NotAutoCollapse,
-    // the notification center's custom categories: a group drawn with an underline in its accent colour (h/notif)
+    // the notification center's custom categories: a group drawn with an underline in its accent colour
     UnderlinedColor,
 }
 
@@ -51,7 +51,7 @@ public enum ManualChangesApplyingType
     // 046's settings screen: apply or drop the pending edits before the action runs (otherwise it asks)
     ApplyChanges,
     CancelChanges,
-    // the notification center's new category: the whole settings tree is built again after the action (h/notif)
+    // the notification center's new category: the whole settings tree is built again after the action
     Full,
 }
 
@@ -67,7 +67,7 @@ public enum IconType
     Plus = Add,
     Trash = Remove,
     Dublicate = Copy,
-    Duplicate = Copy, // the notification center's name (h/notif)
+    Duplicate = Copy, // the notification center's name
 }
 
 /// <summary>An action button of a settings tab: what it runs (given the action info itself), its tooltip, icon and tag.</summary>

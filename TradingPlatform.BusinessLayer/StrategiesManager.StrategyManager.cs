@@ -2,7 +2,7 @@ using TradingPlatform.BusinessLayer.Serialization;
 
 namespace TradingPlatform.BusinessLayer;
 
-// The strategies manager panel (046's StrategyManagerPanel, h/stratmgr): its "restore state after shutdown" option, and
+// The strategies manager panel (046's StrategyManagerPanel): its "restore state after shutdown" option, and
 // the script-updated event its rows listen to.
 public sealed partial class StrategiesManager
 {

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-// 046's strategies manager panel (h/stratmgr): a row offers "Update" while a newer build of its strategy is listed.
+// 046's strategies manager panel: a row offers "Update" while a newer build of its strategy is listed.
 public abstract partial class Strategy
 {
     /// <summary>

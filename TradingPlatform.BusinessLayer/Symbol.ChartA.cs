@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer
 {
-    // The chart's volume-analysis members of a symbol (h/chartA).
+    // The chart's volume-analysis members of a symbol.
     public partial class Symbol
     {
         /// <summary>What the symbol's volume counts (quantity, ticks, quote currency…), from its message.</summary>

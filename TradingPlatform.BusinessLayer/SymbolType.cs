@@ -57,9 +57,9 @@ public enum SymbolType
     Bundle,
     /// <summary>The symbols a symbol map can be made for (the symbols mapping panel's lookup filter).</summary>
     Mapping,
-    // the chart's name (h/chartC): an option calendar spread strategy
+    // the chart's name: an option calendar spread strategy
     OptionCalendarSpreadStrategy = 140,
-    Margin = 400, // the POC line's margin symbols (h/chartD)
-    Option_Binary = 141, // a binary option (046's event trading panel, h/bind)
-    DarkPool = 142, // a dark pool symbol: the DOM ladder allows no mouse trading on it (h/domcontrol)
+    Margin = 400, // the POC line's margin symbols
+    Option_Binary = 141, // a binary option (046's event trading panel)
+    DarkPool = 142, // a dark pool symbol: the DOM ladder allows no mouse trading on it
 }

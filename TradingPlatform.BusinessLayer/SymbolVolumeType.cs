@@ -25,14 +25,14 @@ public enum SymbolVolumeType
     Currency = 4,
     // 046's time and sales: a symbol whose trades carry real volume (not ticks)
     TRUE_VOLUME = Volume,
-    Unknown = 5, // the volume profile's fields for no particular symbol (h/chartA)
-    Unspecified = 400, // the POC line without a symbol: no volume type known (h/chartD)
-    Default = 401, // the custom profile before it takes its symbol's volume type (h/chartD)
-    // the chart renderers' names (h/chartE): volume in the quote currency; the total of all volume kinds
+    Unknown = 5, // the volume profile's fields for no particular symbol
+    Unspecified = 400, // the POC line without a symbol: no volume type known
+    Default = 401, // the custom profile before it takes its symbol's volume type
+    // the chart renderers' names: volume in the quote currency; the total of all volume kinds
     Quote = Currency,
     Total = 6,
-    // the chart's volume command's name (h/chartb): a symbol without volume
+    // the chart's volume command's name: a symbol without volume
     None = 50,
-    // the volume-analysis screen's side profile (h/volan): volume in the base asset
+    // the volume-analysis screen's side profile: volume in the base asset
     BaseVolume = Volume,
 }

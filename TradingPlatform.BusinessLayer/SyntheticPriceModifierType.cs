@@ -7,5 +7,5 @@ public enum SyntheticPriceModifierType
     None,
     Addition,
     Multiplication,
-    Multiply = Multiplication, // the option watchlist's name (h/optionwatch)
+    Multiply = Multiplication, // the option watchlist's name
 }

@@ -7,5 +7,5 @@ public enum TableBaseType
     Numeric,
     Double,
     DateTime,
-    Watchlist = String, // the watchlist's symbol-name column (h/orders)
+    Watchlist = String, // the watchlist's symbol-name column
 }

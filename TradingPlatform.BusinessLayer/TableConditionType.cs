@@ -35,8 +35,8 @@ public enum TableConditionType
     LessThan = Less,
     LessThanOrEqualTo = LessAndEqual,
     Contain = Contains,
-    IsEqual = Equal, // the watchlist's name (h/orders)
-    // the notification center's category filter names (046, h/notif)
+    IsEqual = Equal, // the watchlist's name
+    // the notification center's category filter names (046)
     Equals = Equal,
     NotEquals = NotEqual,
 }

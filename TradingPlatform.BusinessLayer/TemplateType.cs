@@ -14,5 +14,5 @@ public enum TemplateType
     TableHeaderCell,
     TableRow,
     Volume,
-    MvcDrawingTool = Drawing, // the chart alert lines' name for their drawing-tool template (h/chartE)
+    MvcDrawingTool = Drawing, // the chart alert lines' name for their drawing-tool template
 }

@@ -37,7 +37,7 @@ public enum TimeInForce
     GoodTillCrossing = 104,
     // names 035's QUAREVIA vendor uses
     MOC = At_Close,
-    // the chart quick order entry's names (h/chartE): none chosen; the buy-minus/sell-plus conditions
+    // the chart quick order entry's names: none chosen; the buy-minus/sell-plus conditions
     Unknown = 200,
     BuyMinus = 201,
     SellPlus = 202,

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-/// <summary>How a chart's time scale places an aggregation's bars (h/chartE): evenly by bar (tick-built bars), by
+/// <summary>How a chart's time scale places an aggregation's bars: evenly by bar (tick-built bars), by
 /// time (time bars), or each bar ending at the next tick's time.</summary>
 public enum TimeScaleType
 {

@@ -2,6 +2,6 @@ namespace TradingPlatform.BusinessLayer;
 
 public partial class TimeZone
 {
-    /// <summary>No zone set (046's DOM trader panel records its first zone while it has none; h/domcontrol).</summary>
+    /// <summary>No zone set (046's DOM trader panel records its first zone while it has none).</summary>
     public bool IsEmpty => this.TimeZoneInfo == null;
 }

@@ -11,6 +11,6 @@ public enum TimeZoneType
     Venue,
     /// <summary>A zone the user picked from the system zones, given by its TimeZoneInfo.</summary>
     Custom,
-    UtcOffset = Ofset, // the chart model's name (h/chartE)
-    SourceTimeZone = Custom, // 046's chart exporter: a system zone given by its TimeZoneInfo (h/chartpanel)
+    UtcOffset = Ofset, // the chart model's name
+    SourceTimeZone = Custom, // 046's chart exporter: a system zone given by its TimeZoneInfo
 }

@@ -2,7 +2,7 @@ namespace TradingPlatform.BusinessLayer;
 
 public partial class TradingOperation
 {
-    // the ladder's operations (h/ladder): switching the symbol's book between implied and outright, sending orders
+    // the ladder's operations: switching the symbol's book between implied and outright, sending orders
     public static TradingOperation CurrentSymbol_ChangeImpliedBookType { get; } = new(nameof(CurrentSymbol_ChangeImpliedBookType));
     public static TradingOperation Trading_SendOrders { get; } = new(nameof(Trading_SendOrders));
 }

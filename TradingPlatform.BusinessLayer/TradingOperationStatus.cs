@@ -11,11 +11,11 @@ public enum TradingOperationStatus
     OK = Success, // the history exporter's name for an allowed rule check
     Succeeded = Success,
     Allow = Success, // the symbol details panel's name
-    Refused = NotAllowed, // the orders panel's names (h/orders)
+    Refused = NotAllowed, // the orders panel's names
     Ok = Success,
-    // 046's Trading Simulator panel's name (h/sim)
+    // 046's Trading Simulator panel's name
     Blocked = NotAllowed,
-    Deny = NotAllowed, // the chart's name (h/chartC)
-    Forbidden = NotAllowed, // the chart quick order entry's name (h/chartE)
-    DeniedForever = NotAllowed, // the ladder's name: a rule of the connection refuses it (h/ladder)
+    Deny = NotAllowed, // the chart's name
+    Forbidden = NotAllowed, // the chart quick order entry's name
+    DeniedForever = NotAllowed, // the ladder's name: a rule of the connection refuses it
 }

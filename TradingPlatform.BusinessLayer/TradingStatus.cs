@@ -11,12 +11,12 @@ public enum TradingStatus
     Demo = 2,
     /// <summary>Trading switched off entirely: panels send nothing and show no message.</summary>
     StrictlyDisabled = 3,
-    // the orders/positions panels' names (h/orders): read-only or disabled is locked, online is allowed
+    // the orders/positions panels' names: read-only or disabled is locked, online is allowed
     Read = Locked,
     TradingDisabled = Locked,
     Offline = Locked,
     Online = Allowed,
-    Connected = Allowed, // the chart's name (h/chartC)
+    Connected = Allowed, // the chart's name
 }
 
 public sealed partial class Core

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-// The share of a range calculation's trades added up so far (046's price statistic panel, h/tpo).
+// The share of a range calculation's trades added up so far (046's price statistic panel).
 public sealed partial class VolumeAnalysisCalculationProgress
 {
     private int progressPercent;

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 namespace TradingPlatform.BusinessLayer
 {
-    // The chart's coarser views of a bar's volume analysis (h/chartA).
+    // The chart's coarser views of a bar's volume analysis.
     public partial class VolumeAnalysisData
     {
         /// <summary>A copy of the bar's figures with its price levels merged into steps of the given price size (each

@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer
 {
-    // The chart files' delta of an item (h/chartA).
+    // The chart files' delta of an item.
     public partial class VolumeAnalysisItem
     {
         /// <summary>Buy minus sell volume.</summary>

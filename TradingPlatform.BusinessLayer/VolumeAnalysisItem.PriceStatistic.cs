@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer;
 
-// The per-price figures 046's price statistic panel shows (h/tpo).
+// The per-price figures 046's price statistic panel shows.
 public partial class VolumeAnalysisItem
 {
     public double BuyVolumePercent => this.GetValue(VolumeAnalysisField.BuyVolumePercent);

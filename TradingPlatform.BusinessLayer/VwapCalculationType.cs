@@ -3,7 +3,7 @@ namespace TradingPlatform.BusinessLayer;
 public enum VwapCalculationType
 {
     Cumulative,
-    // the VWAP settings' names (h/chartA)
+    // the VWAP settings' names
     Regular,
     Rolling,
 }

@@ -5,8 +5,8 @@ public enum VwapDataType
     Trades,
     VolumeBased,
     TimeBased,
-    // the VWAP settings' names (h/chartA)
+    // the VWAP settings' names
     Tick,
     FromChartWindow,
-    FixedDate, // the chart VWAP from a fixed start (h/chartE)
+    FixedDate, // the chart VWAP from a fixed start
 }

@@ -9,5 +9,5 @@ public enum VwapPriceType
     Median,
     Typical,
     Weighted,
-    HLCC, // the VWAP settings' name (h/chartA)
+    HLCC, // the VWAP settings' name
 }

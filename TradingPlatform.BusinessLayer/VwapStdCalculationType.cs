@@ -4,5 +4,5 @@ public enum VwapStdCalculationType
 {
     StandardDeviation,
     VWAPVariance,
-    Volume, // the VWAP settings' name (h/chartA)
+    Volume, // the VWAP settings' name
 }

@@ -2,6 +2,6 @@ namespace TradingPlatform.BusinessLayer;
 
 public static partial class loc
 {
-    /// <summary>The settings screen's "view" group key (046's DOM trader panel opens its settings there; h/domcontrol): a marker.</summary>
+    /// <summary>The settings screen's "view" group key (046's DOM trader panel opens its settings there): a marker.</summary>
     public const string View = "{loc.View}";
 }

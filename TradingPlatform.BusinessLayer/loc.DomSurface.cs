@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer
 {
-    // The DOM surface chart's menu texts and its history tooltip (h/domsurface): the texts are held hidden, so each is a
+    // The DOM surface chart's menu texts and its history tooltip: the texts are held hidden, so each is a
     // marker made from its own name.
     public static partial class loc
     {

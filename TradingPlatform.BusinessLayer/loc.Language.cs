@@ -4,7 +4,7 @@ namespace TradingPlatform.BusinessLayer;
 public enum Language
 {
     en,
-    // the scalper's position info (h/scalper): the language its setting captions are asked in
+    // the scalper's position info: the language its setting captions are asked in
     T,
 }
 

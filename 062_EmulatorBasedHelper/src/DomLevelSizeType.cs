@@ -7,7 +7,7 @@ public enum DomLevelSizeType
 {
     Original,//use the original value
     Custom,//replace the value with a custom one
-    // 007's simulation controls' names (h/sim)
+    // 007's simulation controls' names
     AsLastReadedSymbolDom = Original,
     ByPriceTickSize = Custom,
 }

@@ -14,7 +14,7 @@ public enum EveryPriceInsideBarDirection
     ByBarType = ByBarDirection, // the names 007's every-price quote makers use
     DownUpDown = FromLowToHigh,
     UpDownUp = FromHighToLow,
-    // 007's simulation controls' names (h/sim)
+    // 007's simulation controls' names
     UpDown = 10,
     DownUp = 11,
     Random = 12,

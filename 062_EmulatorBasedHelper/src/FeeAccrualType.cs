@@ -10,7 +10,7 @@ public enum FeeAccrualType
     // The names 008's fee calculators use.
     Volume = PerSide,
     TurnOver = PerRound,
-    // 007's simulation controls' names (h/sim)
+    // 007's simulation controls' names
     Trade = PerSide,
     Day = 10,
 }

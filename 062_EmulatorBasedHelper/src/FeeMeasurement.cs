@@ -13,7 +13,7 @@ public enum FeeMeasurement
     Point = Absolute,
     LotSize = AbsolutePerlot,
     Amount = 100,    // a fixed amount: 008 charges nothing for it
-    // 007's simulation controls' names (h/sim)
+    // 007's simulation controls' names
     Percents = Percent,
     Monetarily = Absolute,
     Points = Point,

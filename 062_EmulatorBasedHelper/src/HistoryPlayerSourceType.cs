@@ -33,7 +33,7 @@ public enum HistoryPlayerSourceType
     /// Proceed with DOM quotes.
     /// </summary>
     Dom,
-    // the DOM sources 007's simulation controls offer (h/sim)
+    // the DOM sources 007's simulation controls offer
     Midpoint = MidPoint,
     LoadHistory = 20,
     Combined = 21,

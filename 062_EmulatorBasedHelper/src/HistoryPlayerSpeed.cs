@@ -21,11 +21,11 @@ public enum HistoryPlayerSpeed
     Normal,
     OnTick,
     FastForward,
-    // 046's Market Replay panel's names: the timer plays with a delay, pause waits for steps (h/sim)
+    // 046's Market Replay panel's names: the timer plays with a delay, pause waits for steps
     Timer = Normal,
     Pause = OnTick,
     Maximum = FastForward,
-    // 046's backtest panel's names (h/backtest): one quote per step request; with a delay; all at once; in the
+    // 046's backtest panel's names: one quote per step request; with a delay; all at once; in the
     // background (quick backtests, no delay)
     Step = OnTick,
     DoOnce = OnTick,

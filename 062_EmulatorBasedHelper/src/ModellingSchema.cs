@@ -9,7 +9,7 @@ public enum ModellingSchema
     Close,
     Open,
     EveryPriceInside,
-    // 007's simulation controls' bar schemas and execution modes (h/sim)
+    // 007's simulation controls' bar schemas and execution modes
     TwoPrices = OHLC,
     EveryPrice = EveryPriceInside,
     CloseOpen = 11,

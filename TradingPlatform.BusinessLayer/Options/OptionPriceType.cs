@@ -7,6 +7,6 @@ public enum OptionPriceType
     Ask,
     Last,
     MiddlePrice,
-    IV, // h/optmain: the analyzer asks whether greeks can be drawn from a volatility (no option price needed)
-    Mid = MiddlePrice, // the option watchlist's name for (Bid+Ask)/2 (h/optionwatch)
+    IV, // the analyzer asks whether greeks can be drawn from a volatility (no option price needed)
+    Mid = MiddlePrice, // the option watchlist's name for (Bid+Ask)/2
 }

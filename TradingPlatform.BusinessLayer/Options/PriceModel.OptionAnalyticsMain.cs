@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer.Options;
 
-// h/optmain: the option analytics panel's analyzer prices an option by its terms against a given underlier price and
+// the option analytics panel's analyzer prices an option by its terms against a given underlier price and
 // volatility, with the time to expiry shortened by a what-if shift in days.
 public abstract partial class PriceModel
 {

@@ -6,7 +6,7 @@ public enum PowerTradesFiltrationSide
     None,
     Up,
     Down,
-    // the power-trades settings' names (h/chartA): both sides, the ask (buying) side, the bid (selling) side
+    // the power-trades settings' names: both sides, the ask (buying) side, the bid (selling) side
     Both = None,
     Ask = Up,
     Bid = Down,

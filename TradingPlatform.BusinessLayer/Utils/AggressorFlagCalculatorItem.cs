@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer.Utils;
 
 /// <summary>
-/// The side of trades of one symbol from its recent quotes (h/dom: the DOM surface's processor): it keeps the last
+/// The side of trades of one symbol from its recent quotes (the DOM surface's processor): it keeps the last
 /// <c>capacity</c> bid/ask pairs by time; a trade is judged against the latest pair at or before its time (the
 /// oldest kept one where all are later), as AggressorFlagCalculator.CalculateAggressorFlag(bid, ask, price) does.
 /// </summary>

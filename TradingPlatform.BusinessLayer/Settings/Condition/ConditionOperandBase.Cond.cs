@@ -1,6 +1,6 @@
 namespace TradingPlatform.BusinessLayer.Settings.Condition;
 
-// 007's condition editors (h/cond) put operands into drop-down items, whose values are plain IComparable, and find the
+// 007's condition editors put operands into drop-down items, whose values are plain IComparable, and find the
 // chosen second operand among them by its name.
 public abstract partial class ConditionOperandBase : IComparable
 {

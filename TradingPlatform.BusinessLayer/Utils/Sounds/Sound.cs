@@ -14,9 +14,9 @@ public static class Sound
     public const string OrderRejected = "{OrderRejected}";
     public const string PositionClosed = "{PositionClosed}";
     public const string UpdateAvailable = "{UpdateAvailable}";
-    public const string DeltaUpALert = "{DeltaUpALert}"; // the power trades' delta signals (h/chartA)
+    public const string DeltaUpALert = "{DeltaUpALert}"; // the power trades' delta signals
     public const string DeltaDownALert = "{DeltaDownALert}";
-    public const string FilterAlert = "{FilterAlert}"; // the power trades' filtered-volume signal (h/chartrest)
+    public const string FilterAlert = "{FilterAlert}"; // the power trades' filtered-volume signal
 
     /// <summary>The file each sound plays unless the user picks another (its name, relative to the sounds folder).</summary>
     public static readonly IReadOnlyDictionary<string, string> Defaults = new Dictionary<string, string>
