@@ -1,2 +1,2 @@
-// synth: a namespace the synthetics screen imports and uses nothing of (declared so the import resolves).
+// a namespace the synthetics screen imports and uses nothing of (declared so the import resolves).
 namespace PluginsContainerPlugin.Helpful { }

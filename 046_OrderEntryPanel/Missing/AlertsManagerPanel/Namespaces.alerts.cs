@@ -1,2 +1,2 @@
-// Namespaces the alerts manager files import (h/misc); they hold nothing those files use.
+// Namespaces the alerts manager files import; they hold nothing those files use.
 namespace TradingPlatform.PresentationLayer.Plugins.Utils { }

@@ -2,7 +2,7 @@ using TradingPlatform.PresentationLayer.Plugins;
 
 namespace AlertsManagerPanel.Views;
 
-// The simple alert editor's sound-file button (h/misc): the file is picked through the application's open-file
+// The simple alert editor's sound-file button: the file is picked through the application's open-file
 // command, as 007's sound action row does, and the chosen path shown on the button.
 public partial class SimpleAlertMonitorView
 {

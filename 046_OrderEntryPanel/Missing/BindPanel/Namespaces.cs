@@ -1,2 +1,2 @@
-// bind: a namespace TabbedGridPanelExcludingChildType.cs imports and uses nothing of (declared so the import resolves).
+// a namespace TabbedGridPanelExcludingChildType.cs imports and uses nothing of (declared so the import resolves).
 namespace BindPanel.Misc { }

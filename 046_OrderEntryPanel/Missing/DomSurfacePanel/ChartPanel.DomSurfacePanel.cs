@@ -1,4 +1,4 @@
-// DOM surface panel (h/dompanel): the chart panel's chart as the DOM surface panel names it (this.Chart).
+// DOM surface panel: the chart panel's chart as the DOM surface panel names it (this.Chart).
 using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace ChartPanel

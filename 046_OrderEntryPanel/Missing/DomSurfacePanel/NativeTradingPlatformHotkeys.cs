@@ -1,4 +1,4 @@
-// DOM surface panel (h/dompanel): the platform's native hotkey sets by panel key (e.g. "ChartPanel_DOMSurface"), which
+// DOM surface panel: the platform's native hotkey sets by panel key (e.g. "ChartPanel_DOMSurface"), which
 // the DOM surface panel takes its hotkeys from. A key nothing registered gives an empty list.
 using System.Collections.Generic;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;

@@ -1,4 +1,4 @@
-// Forward curve (h/fwdcurve): the panel's set-up, absent from the repository (the panel file lays out, fills, localizes
+// Forward curve: the panel's set-up, absent from the repository (the panel file lays out, fills, localizes
 // and disposes its pieces, but nothing makes them). Written from the panel's own members: the toolbar (add curve, curve
 // type, input data, historical curves, view type, processing text), the roots' tab bar, 007's forward curve chart and its
 // events, the splitter in the four-row grid, and the table's rows (index, label, group, then a column per expiration)

@@ -1,4 +1,4 @@
-// DOM trader panel (h/domcontrol): what LadderViewPanel names and the repository lacks, written from its calls.
+// DOM trader panel: what LadderViewPanel names and the repository lacks, written from its calls.
 global using MelviRio = TradingPlatform.PresentationLayer.Renderers.Scalper.Model.ScalperAutocenterDirection; // the ladder's centring direction (None/Up/Down)
 
 using System;

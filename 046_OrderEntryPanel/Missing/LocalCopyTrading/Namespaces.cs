@@ -1,4 +1,4 @@
-// lct: namespaces the copy-trading panel's files import and use nothing of (declared so the imports resolve; the types
+// namespaces the copy-trading panel's files import and use nothing of (declared so the imports resolve; the types
 // that stood in them are not in the repository).
 namespace LocalCopyTradingPanel.External { }
 namespace LocalCopyTradingPanel.External.Telemetry { }

@@ -1,4 +1,4 @@
-// notif: namespaces the notification center and trading signals files import and use nothing of (declared so the
+// namespaces the notification center and trading signals files import and use nothing of (declared so the
 // imports resolve; the types that stood in them are not in the repository).
 namespace TradingPlatform.BusinessLayer.Media.Messengers { }
 namespace TradingPlatform.BusinessLayer.SignalServerWrapper { }

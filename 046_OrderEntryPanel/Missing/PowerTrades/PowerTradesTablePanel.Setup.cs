@@ -1,4 +1,4 @@
-// DOM surface (h/domsurface): the power trades table panel's set-up, absent from the repository (the panel file uses and
+// DOM surface: the power trades table panel's set-up, absent from the repository (the panel file uses and
 // disposes the pieces it makes, but nothing makes them). Written from the panel's own members: the power trades table
 // (the base's), the market depth table on its book provider, the splitter between them in the three-row grid, the cell
 // settings the rows share, and the chart's events the panel takes (which its Dispose unsubscribes).

@@ -3,7 +3,7 @@ using TradingPlatform.PresentationLayer.Plugins;
 namespace RiskManagementPanel.RiskRuleSettingsScreen;
 
 /// <summary>
-/// risk: the message-box calls of the plan settings screen in the form it makes them: through the application, and
+/// the message-box calls of the plan settings screen in the form it makes them: through the application, and
 /// with the parent window's id (the host centres a box over the main window; the screen passes none).
 /// </summary>
 internal static class MessageBoxExtensions

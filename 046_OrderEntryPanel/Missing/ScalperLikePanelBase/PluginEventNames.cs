@@ -2,7 +2,7 @@ namespace LadderViewPanelPlugins;
 
 /// <summary>
 /// The events the embedded order entry raises (its plugin info's SupportedEvents); the scalper-like panels subscribe
-/// to them by these members' names (written from their callers, h/mdcontrol).
+/// to them by these members' names (written from their callers).
 /// </summary>
 public enum OrderEntryPluginEvent
 {

@@ -1,4 +1,4 @@
-// h/screener: namespaces and classes the screener panel imports and uses nothing of (its service-client generation:
+// namespaces and classes the screener panel imports and uses nothing of (its service-client generation:
 // Connection, APIClient, DbApi; the schema cache, filter series, plugins container); declared so the imports resolve.
 namespace ScreenerPanel.Connection
 {

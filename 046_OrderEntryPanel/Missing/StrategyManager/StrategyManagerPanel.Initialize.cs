@@ -7,7 +7,7 @@ using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 
 namespace StrategyManagerPanel
 {
-    // The panel's set-up, absent from its file and written from what its members use (h/stratmgr): the strategy
+    // The panel's set-up, absent from its file and written from what its members use: the strategy
     // service and its events, the toolbar with its five buttons (row 0), the strategies table (row 1, column 0) beside a
     // splitter (column 1) and the metrics table (column 2), a splitter (row 2) over the logs table (row 3), and the two
     // tables' context menu items. Its tear-down is the file's own Dispose.

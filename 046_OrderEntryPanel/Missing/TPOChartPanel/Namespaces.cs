@@ -1,4 +1,4 @@
-// TPOChartPanel (h/chartpanel): namespaces the TPO chart panel's files import and that hold nothing those files use
+// TPOChartPanel: namespaces the TPO chart panel's files import and that hold nothing those files use
 // (declared so the imports resolve).
 namespace ChartPanel.Panels { }
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.Cash { }

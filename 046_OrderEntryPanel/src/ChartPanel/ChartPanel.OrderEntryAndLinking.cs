@@ -145,7 +145,7 @@ namespace ChartPanel
 					this.oePlugin.Window.Layout.HorizontalAlignment = NativeHorizontalAlignment.Center;
 					this.oePlugin.Window.Layout.VerticalAlignment = NativeVerticalAlignment.Bottom;
 					this.oePlugin.Window.Layout.Visible = this.IsOeVisible;
-					((Plugin)oePlugin).HeaderVisible = false; // chartpanel: HeaderVisible is the Plugin's
+					((Plugin)oePlugin).HeaderVisible = false; // HeaderVisible is the Plugin's
 
 					// Runs the "noFocus" script in the embedded browser so the order entry panel
 					// does not take keyboard focus away from the chart.
@@ -205,7 +205,7 @@ namespace ChartPanel
 			}
 		}
 
-		public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // chartpanel: nothing made the cache, so a symbol change failed
+		public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // nothing made the cache, so a symbol change failed
 
 		protected virtual Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCacheActive
 		{

@@ -271,7 +271,7 @@ namespace ChartPanel
         {
             switch (item.ItemType)
             {
-                case ModelDataType.Aggregation: // chartpanel: Adjustment in the file; the model raises Aggregation
+                case ModelDataType.Aggregation: // Adjustment in the file; the model raises Aggregation
                     UpdateTFControllerValue();
                     UpdateTitle();
                     ClearTimeSales();
@@ -286,7 +286,7 @@ namespace ChartPanel
                 case ModelDataType.ChartDrawingType:
                     PopulateStyle();
                     break;
-                case ModelDataType.Symbol: // chartpanel: SymbolDuplicate in the file; the model raises Symbol
+                case ModelDataType.Symbol: // SymbolDuplicate in the file; the model raises Symbol
                     UpdateTitle();
                     ClearTimeSales();
                     ClearPowerTradesPanel(-1);

@@ -29,7 +29,7 @@ using TradingPlatform.PresentationLayer.Renderers.Toolbar;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
 using Chart = TradingPlatform.PresentationLayer.Renderers.Chart.Chart;
 using Quote = TradingPlatform.BusinessLayer.Quote;
-// chartpanel: aliases of native controls no file holds and nothing here uses (CHARTPANEL_NATIVE_CONTROLS is not defined)
+// aliases of native controls no file holds and nothing here uses (CHARTPANEL_NATIVE_CONTROLS is not defined)
 #if CHARTPANEL_NATIVE_CONTROLS
 using SplitContainer = TradingPlatform.PresentationLayer.Plugins.NativeControl.SplitContainer;
 using TabControl = TradingPlatform.PresentationLayer.Plugins.NativeControl.TabControl;
@@ -43,7 +43,7 @@ using TradingPlatform.BusinessLayer.Feed;
 using TradingPlatform.BusinessLayer.Utils;
 using TradingPlatform.Screener.Service.Grpc.Server.Search;
 using TimeZone = TradingPlatform.BusinessLayer.TimeZone;
-// chartpanel: as above
+// as above
 #if CHARTPANEL_NATIVE_CONTROLS
 using Control = TradingPlatform.PresentationLayer.Plugins.NativeControl.Control;
 #endif
@@ -85,7 +85,7 @@ namespace ChartPanel
 
         #region Protected fields
 
-        // chartpanel: ChartPanel.Settings.cs holds the fuller copy of this member; this one is not built (CHARTPANEL_SECOND_COPY is not defined)
+        // ChartPanel.Settings.cs holds the fuller copy of this member; this one is not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         public override IList<SettingItem> Settings
         {
@@ -107,7 +107,7 @@ namespace ChartPanel
         }
 
 #endif
-        // chartpanel: ChartPanel.EmbeddedPanels.cs holds these members too; this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
+        // ChartPanel.EmbeddedPanels.cs holds these members too; this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         private IPlugin TimeSalesPanel { get; set; }
         private IPlugin PowerTradesPanel { get; set; }
@@ -186,7 +186,7 @@ namespace ChartPanel
 
         private TimeZone previousTimeZone;
 
-        // chartpanel: ChartPanel.OrderEntryAndLinking.cs holds these fields (set true); this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
+        // ChartPanel.OrderEntryAndLinking.cs holds these fields (set true); this copy is not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         private bool showSideBar, showToolbar;
 #endif
@@ -201,7 +201,7 @@ namespace ChartPanel
         /// <summary>
         /// Only the chart model settings are saved per symbol.
         /// </summary>
-        // chartpanel: ChartPanel.OrderEntryAndLinking.cs holds the fuller copies of these members; these are not built (CHARTPANEL_SECOND_COPY is not defined)
+        // ChartPanel.OrderEntryAndLinking.cs holds the fuller copies of these members; these are not built (CHARTPANEL_SECOND_COPY is not defined)
 #if CHARTPANEL_SECOND_COPY
         public override IList<SettingItem> SettingsForSymbol => new List<SettingItem>
         {
@@ -373,7 +373,7 @@ namespace ChartPanel
 
             this.PublishLinking(LinkingScope.Symbol, CurrentSymbol);
 
-            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Symbol), symbol); // chartpanel: SymbolChanged in the file; the controller sets the symbol on Symbol
+            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Symbol), symbol); // SymbolChanged in the file; the controller sets the symbol on Symbol
 
             if (this.oePlugin is ICurrentSymbol iCurrentSymbol)
                 iCurrentSymbol.CurrentSymbol = symbolController.CurrentSymbol;

@@ -11,7 +11,7 @@ namespace ChartPanel
     using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
     using TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom;
     using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Controller;
-    using static TradingPlatform.PresentationLayer.Plugins.Resources; // dompanel: Resources is a class in 007 (Fonts)
+    using static TradingPlatform.PresentationLayer.Plugins.Resources; // Resources is a class in 007 (Fonts)
     using TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Scopes;
     using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
     using TradingPlatform.PresentationLayer.Renderers;
@@ -272,7 +272,7 @@ namespace ChartPanel
             this.topToolBarRenderer.AddItem(this.quickSettingsButtonItem = new ToolBarRendererButtonItem()
             {
                 ContentType = ToolBarRendererButtonItemContentType.Text,
-                Font = Resources.Fonts.UbuntuBold10, // dompanel: the font set is Resources.Fonts
+                Font = Resources.Fonts.UbuntuBold10, // the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,
@@ -339,7 +339,7 @@ namespace ChartPanel
             // OnTimerTick is static, so every open panel adds its own handler to the same event.
             // Dispose removes it, so a closed panel is no longer kept alive or ticked.
             OnTimerTick += this.OrderFlowSurfacePanelNew_OnTimerTick;
-            // dompanel: the shared timer that raises OnTimerTick was never started, so no panel's surface took in its book
+            // the shared timer that raises OnTimerTick was never started, so no panel's surface took in its book
             asyncTimer ??= new Timer(AsyncTimer, null, TIMER_PERIOD_MS, TIMER_PERIOD_MS);
         }
 
@@ -900,7 +900,7 @@ namespace ChartPanel
 
         public static List<Hotkey> Hotkeys { get; } = NativeTradingPlatformHotkeys.GetHotkeys("ChartPanel_DOMSurface");
 
-        public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // dompanel: as ChartPanel's (never made: closing the panel or changing its symbol failed)
+        public static Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // as ChartPanel's (never made: closing the panel or changing its symbol failed)
 
         protected override Dictionary<Symbol, IList<SettingItem>> SettingsForSymbolCacheActive => SettingsForSymbolCache;
 

@@ -328,7 +328,7 @@ namespace ChartPanel
 			// Created first and added afterwards. The result is the same as the inline pattern
 			// used for the other buttons.
 			PowerTradesButton = CreateButton(
-				new SetPowerTradesVisibilityChartCommand(chart, TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades.PowerTradesType.Buy_Imbalance.GetHashCode()), // chartpanel: VisibilityValueType.Active in the file; the button reads only IsActive (the renderer shown), as PowerTradesSettingsManager does
+				new SetPowerTradesVisibilityChartCommand(chart, TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.PowerTrades.PowerTradesType.Buy_Imbalance.GetHashCode()), // VisibilityValueType.Active in the file; the button reads only IsActive (the renderer shown), as PowerTradesSettingsManager does
 				this.OnPowerTradesButtonClick,
 				contentType: ToolBarRendererButtonItemContentType.ImageOnly);
 			this.ToolBarRenderer.AddItem(PowerTradesButton);

@@ -25,7 +25,7 @@ namespace LadderViewPanelPlugins
             // Panel preset before it is handed to the plugin info.
             NativeWindowParameters windowParameters = NativeWindowParameters.Panel;
             windowParameters.AllowDrop = true;
-            windowParameters.BrowserUsageType = BrowserUsageType.None; // mdcontrol: was Embedded; the panel draws its own caption (ScalperLikePanelBase lays out CaptionRenderer, which Plugin makes only for None)
+            windowParameters.BrowserUsageType = BrowserUsageType.None; // was Embedded; the panel draws its own caption (ScalperLikePanelBase lays out CaptionRenderer, which Plugin makes only for None)
             return new()
             {
                 Name = nameof(MarketDepthPanel),
@@ -162,17 +162,17 @@ namespace LadderViewPanelPlugins
             SettingItemVisualGroup gLevel1BarSetitngs = new SettingItemVisualGroup(loc._("Level1 bar"), 40);
             // ModelSettings as a whole goes under Coloring first. The calls below then move
             // individual sub-items such as tick size and aggregation into View.
-            settings.ApplyVisualGroup(gColoringSettings, "ModelSettings"); // mdcontrol: the setting names (nameof of another control generation)
-            settings.ApplyVisualGroup(gColoringSettings, "GridColor"); // mdcontrol: the setting names (nameof of another control generation)
-            settings.ApplyVisualGroup(gColoringSettings, "BackColor"); // mdcontrol: the setting names (nameof of another control generation)
-            settings.ApplyVisualGroup(gPositionBarSettings, "PositionInfoRenderer"); // mdcontrol: the setting names (nameof of another control generation)
-            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "UseCustomTickSize"); // mdcontrol: the setting names (nameof of another control generation)
-            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "CustomTickSize"); // mdcontrol: the setting names (nameof of another control generation)
-            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "AggregateSizeByPrice"); // mdcontrol: the setting names (nameof of another control generation)
-            settings.ApplyVisualGroup(gViewSettings, "GridType"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gColoringSettings, "ModelSettings"); // the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gColoringSettings, "GridColor"); // the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gColoringSettings, "BackColor"); // the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gPositionBarSettings, "PositionInfoRenderer"); // the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "UseCustomTickSize"); // the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "CustomTickSize"); // the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "ModelSettings", "AggregateSizeByPrice"); // the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "GridType"); // the setting names (nameof of another control generation)
             settings.ApplyVisualGroup(gViewSettings, "GeneralSettingsGroup", "ScalperGeneralSettings.MainTextFont");
             settings.ApplyVisualGroup(gViewSettings, "GeneralSettingsGroup", "RedrawDelayMs");
-            settings.ApplyVisualGroup(gViewSettings, "ScalperHighLowRenderer" + "." + "Visible"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gViewSettings, "ScalperHighLowRenderer" + "." + "Visible"); // the setting names (nameof of another control generation)
             settings.ApplyVisualGroup(gOrderEntrySettings, "ShowOE");
             settings.ApplyVisualGroup(gOrderEntrySettings, "OEQtyButtons");
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings");
@@ -192,7 +192,7 @@ namespace LadderViewPanelPlugins
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings", "actions", "cancelsell", "cancelsell.show");
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings", "actions", "cancellimit", "cancellimit.show");
             settings.ApplyVisualGroup(gOrderEntrySettings, "oeSettings", "actions", "cancelstop", "cancelstop.show");
-            settings.ApplyVisualGroup(gTimeSalesSettings, "ShowTS"); // mdcontrol: the setting names (nameof of another control generation)
+            settings.ApplyVisualGroup(gTimeSalesSettings, "ShowTS"); // the setting names (nameof of another control generation)
 
             // Every time-and-sales setting except the Table subgroup goes to the Time & Sales
             // group. Table is walked separately below so that its own children are grouped too.

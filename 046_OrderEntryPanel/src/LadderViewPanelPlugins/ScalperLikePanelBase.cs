@@ -1,5 +1,5 @@
 using System;
-using TradingPlatform.BusinessLayer.Utils; // mdcontrol: IsNanOrDefault
+using TradingPlatform.BusinessLayer.Utils; // IsNanOrDefault
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;

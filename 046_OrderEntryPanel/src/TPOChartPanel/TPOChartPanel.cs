@@ -12,13 +12,13 @@ using TradingPlatform.PresentationLayer.Plugins;
 using TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Controller;
 using TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.MVC.Model;
-// chartpanel: Resources is a class in 007, not a namespace, and nothing here takes a type from it (TPO_RESOURCES_NAMESPACE is not defined)
+// Resources is a class in 007, not a namespace, and nothing here takes a type from it (TPO_RESOURCES_NAMESPACE is not defined)
 #if TPO_RESOURCES_NAMESPACE
 using TradingPlatform.PresentationLayer.Plugins.Resources;
 #endif
-using TradingPlatform.PresentationLayer.Plugins.Hotkeys; // chartpanel: Hotkey
-using ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen; // chartpanel: the quick settings screen's parameters
-using TPOChartQuickSettingsScreen = ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen; // chartpanel: its namespace, as the file names it
+using TradingPlatform.PresentationLayer.Plugins.Hotkeys; // Hotkey
+using ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen; // the quick settings screen's parameters
+using TPOChartQuickSettingsScreen = ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen; // its namespace, as the file names it
 using TradingPlatform.PresentationLayer.Plugins.Services.Linking.Models.Scopes;
 using TradingPlatform.PresentationLayer.Renderers;
 using TradingPlatform.PresentationLayer.Renderers.Chart;
@@ -87,7 +87,7 @@ namespace TPOChartPanel
         }
         public static CustomHotkeysContainer CustomHotkeysContainer { get; set; }
         public static System.Collections.Generic.List<Hotkey> Hotkeys { get; }
-        public static System.Collections.Generic.Dictionary<Symbol, System.Collections.Generic.IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // chartpanel: as ChartPanel's
+        public static System.Collections.Generic.Dictionary<Symbol, System.Collections.Generic.IList<SettingItem>> SettingsForSymbolCache { get; set; } = new(); // as ChartPanel's
 
         private static bool ShowConfirmationOnClosePanel { get; set; }
 
@@ -186,7 +186,7 @@ namespace TPOChartPanel
                 this.chart.EndofBarRenderer.Visible = false;
 
             // Setting the drawing type to None hides the standard drawing manager on this panel.
-            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Style), ChartDrawingType.None); // chartpanel: Type in the file; the controller sets the drawing type on Style
+            this.chart.Controller.ExecuteCommand(new ChartMvcCommand(ModelDataType.Style), ChartDrawingType.None); // Type in the file; the controller sets the drawing type on Style
             //Hide standard drawing manager
 
             // The history aggregation range comes from the TPO history range, so loaded data
@@ -210,7 +210,7 @@ namespace TPOChartPanel
             this.quickSettingsAggregationButtonItem = new ToolBarRendererButtonItem
             {
                 ContentType = ToolBarRendererButtonItemContentType.Text,
-                Font = Resources.Fonts.UbuntuBold10, // chartpanel: the font set is Resources.Fonts
+                Font = Resources.Fonts.UbuntuBold10, // the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,
@@ -222,7 +222,7 @@ namespace TPOChartPanel
             this.quickSettingsStyleButtonItem = new ToolBarRendererButtonItem()
             {
                 ContentType = ToolBarRendererButtonItemContentType.Text,
-                Font = Resources.Fonts.UbuntuBold10, // chartpanel: the font set is Resources.Fonts
+                Font = Resources.Fonts.UbuntuBold10, // the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,
@@ -234,7 +234,7 @@ namespace TPOChartPanel
             this.quickSettingsVolumeAnalysisButtonItem = new ToolBarRendererButtonItem()
             {
                 ContentType = ToolBarRendererButtonItemContentType.Glyph,
-                Font = Resources.Fonts.UbuntuBold10, // chartpanel: the font set is Resources.Fonts
+                Font = Resources.Fonts.UbuntuBold10, // the font set is Resources.Fonts
                 Padding = 5,
                 Height = 20,
                 TextCorrectionY = -2,

@@ -147,7 +147,7 @@ public class TPOAllProfilesStandardSplitHotkey : Hotkey
     {
         if (sender is TPOChartPanel panel)
         {
-            panel.TPOChart.TPOChartRenderer.SplitAll(TPOChartItemState.StandardAndSplit); // chartpanel: StandardSplit in the file
+            panel.TPOChart.TPOChartRenderer.SplitAll(TPOChartItemState.StandardAndSplit); // StandardSplit in the file
         }
     }
 }
@@ -161,7 +161,7 @@ public class TPOAllProfilesSplitStandardHotkey : Hotkey
     {
         if (sender is TPOChartPanel panel)
         {
-            panel.TPOChart.TPOChartRenderer.SplitAll(TPOChartItemState.SplitAndStandard); // chartpanel: SplitStandard in the file
+            panel.TPOChart.TPOChartRenderer.SplitAll(TPOChartItemState.SplitAndStandard); // SplitStandard in the file
         }
     }
 }

@@ -231,7 +231,7 @@ namespace AlertsManagerPanel.ViewModel
           alertMonitorType = AlertMonitorType.Advanced;
           break;
       }
-      // a saved advanced monitor (037) names its type ADVANCED, a new one Advanced (h/cond)
+      // a saved advanced monitor (037) names its type ADVANCED, a new one Advanced
       return alertMonitorType is not (AlertMonitorType.Advanced or AlertMonitorType.ADVANCED) ? "SimpleAlertScreen" : "AdvancedAlertScreen";
     }
   }

@@ -9,5 +9,5 @@ internal enum BacktesterState
     Running = 1,
     Pause = 2,
     Caching = 3,
-    Initing = 4 // the panel shows it as an active replay; nothing sets it here (h/sim)
+    Initing = 4 // the panel shows it as an active replay; nothing sets it here
 }

@@ -59,7 +59,7 @@ namespace StrategyManagerPanel.Service
         /// </summary>
         public bool RunStrategyAsync()
         {
-            // a strategy not run yet is NotStarted in the core (h/stratmgr): it starts as a stopped one does
+            // a strategy not run yet is NotStarted in the core: it starts as a stopped one does
             if (this.Strategy.State != StrategyState.Launching &&
                 this.Strategy.State != StrategyState.Stopped && this.Strategy.State != StrategyState.NotStarted)
             {

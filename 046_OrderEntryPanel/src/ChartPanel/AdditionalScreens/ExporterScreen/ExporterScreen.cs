@@ -253,7 +253,7 @@ namespace ChartPanel.AdditionalScreens.ExporterScreen
 
             zones.AddRange(TimeZoneInfo.GetSystemTimeZones()
                     .Select(t => new TradingPlatform.BusinessLayer.TimeZone(TimeZoneType.SourceTimeZone, t))
-                    .Select(t => new ComboItem(t.ShortName + // chartpanel: the core's ShortName is the zone's property
+                    .Select(t => new ComboItem(t.ShortName + // the core's ShortName is the zone's property
                          TradingPlatform.BusinessLayer.TimeZone.Cities(t), t.TimeZoneInfo.ToSerializedString()))
                     .ToList());
 

@@ -825,7 +825,7 @@ namespace ChartPanel.AdditionalScreens.TPOChartQuickSettingsScreen
 
             // Aggregation values are written one by one above, and a single change notification is
             // raised here after all of them are set, rather than one per property.
-            tpoChartSettings.CallOnSettingChanged(TPOChartSettingsChangesType.RequireReload); // chartpanel: Aggregation in the file; the TPO chart re-applies aggregation and range on RequireReload
+            tpoChartSettings.CallOnSettingChanged(TPOChartSettingsChangesType.RequireReload); // Aggregation in the file; the TPO chart re-applies aggregation and range on RequireReload
         }
 
         /// <summary>
