@@ -78,7 +78,7 @@ public sealed class BybitVendorTests
         }
     }
 
-    // job: a symbol subscribed after its book was published gets the current quote at once
+    // a symbol subscribed after its book was published gets the current quote at once
     [Fact]
     public void LaterSubscriber_GetsTheCurrentQuote()
     {
@@ -114,7 +114,7 @@ public sealed class BybitVendorTests
         Assert.Equal((100 + k % 50, 100 + k % 50 + 1, 1 + k % 7), (bars[^1].Open, bars[^1].Close, bars[^1].Volume));
     }
 
-    // job: the core lists the vendor's order types for a symbol; the last three only close a position (its SL/TP)
+    // the core lists the vendor's order types for a symbol; the last three only close a position (its SL/TP)
     [Fact]
     public void Symbol_ListsTheVendorsOrderTypes()
     {
@@ -182,7 +182,7 @@ public sealed class BybitVendorTests
         Assert.Equal(TradingOperationStatus.NotAllowed, check.Status);
     }
 
-    // job: a fill gives the platform its trade, with its fee (the exchange's taker rate, 0.001 of the fill's value); orders
+    // a fill gives the platform its trade, with its fee (the exchange's taker rate, 0.001 of the fill's value); orders
     // that meet the published book fill there at once (a market sell at the bid, not the last trade; a limit buy above the
     // offer at the offer). On a server and account of its own (the fill changes the wallet other tests read).
     [Fact]
@@ -230,7 +230,7 @@ public sealed class BybitVendorTests
         }
     }
 
-    // job: a contract's fills book into the settle coin's wallet: the open position's margin (0.02 x 30000 / 10) is
+    // a contract's fills book into the settle coin's wallet: the open position's margin (0.02 x 30000 / 10) is
     // held, each fill's taker fee (0.001 of its value) is paid and the close realises its P/L (0.02 x 1000). On a server
     // and account of their own (the fills change the wallet other tests read).
     [Fact]

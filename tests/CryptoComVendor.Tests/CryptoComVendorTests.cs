@@ -36,7 +36,7 @@ public class CryptoComVendorTests : IDisposable
         Assert.Equal(from.Ticks, bars[0].TicksLeft);
     }
 
-    // job: the spot vendor's history, asked as the count of bars ending at the request's end
+    // the spot vendor's history, asked as the count of bars ending at the request's end
     [Fact]
     public void LoadsSpotBarsEndingAtTheRequestEnd()
     {
@@ -50,7 +50,7 @@ public class CryptoComVendorTests : IDisposable
         Assert.Equal(new[] { from, from.AddHours(1), from.AddHours(2) }, bars.Select(b => new DateTime(b.TicksLeft, DateTimeKind.Utc)));
     }
 
-    // job: spot history longer than the exchange gives in one call (300 bars) comes in several calls, back to the request's start
+    // spot history longer than the exchange gives in one call (300 bars) comes in several calls, back to the request's start
     [Fact]
     public void LoadsSpotBarsOfALongRangeInSeveralCalls()
     {
@@ -77,7 +77,7 @@ public class CryptoComVendorTests : IDisposable
         Assert.Equal(TradingOperationResultStatus.Failure, unknown.Status);
     }
 
-    // job: the simulated connection lists the exchange's order types (nothing handed them on)
+    // the simulated connection lists the exchange's order types (nothing handed them on)
     [Fact]
     public void TradingConnectionListsTheFourOrderTypes()
     {

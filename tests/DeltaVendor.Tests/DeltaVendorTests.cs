@@ -82,7 +82,7 @@ public sealed class DeltaVendorTests
         }
     }
 
-    // job: a symbol subscribed after its quote was published gets the current quote at once
+    // a symbol subscribed after its quote was published gets the current quote at once
     [Fact]
     public void LaterSubscriberGetsTheCurrentQuote()
     {
@@ -192,7 +192,7 @@ public sealed class DeltaVendorTests
         }
     }
 
-    // job: orders that meet the exchange's best bid/offer fill there at once: a market buy takes the offer (105, not the
+    // orders that meet the exchange's best bid/offer fill there at once: a market buy takes the offer (105, not the
     // last trade 103) and the position holds its margin, a limit sell below the bid (100 < 104) fills at the bid and
     // closes the position, realizing 5 x 0.001 x (104 - 105) USD and freeing the margin. On a server and account of their own.
     [Fact]

@@ -313,7 +313,7 @@ public sealed partial class HuobiVendorTests
 
 public sealed partial class HuobiVendorTests
 {
-    // Job (issue 34, 1): the spot balances follow an order and its fill on the account-update topic, as the core's
+    // The spot balances follow an order and its fill on the account-update topic, as the core's
     // connection holds them, without a reconnect.
     [Fact]
     public void SpotBalances_FollowAnOrderAndItsFill_WithoutReconnect()
@@ -380,7 +380,7 @@ public sealed partial class HuobiVendorTests
         }
     }
 
-    // Job (issue 34, 2): a coin-margined future's market order reports its position to the core at once (no
+    // A coin-margined future's market order reports its position to the core at once (no
     // reconnect), and the order that closes it ends it.
     [Fact]
     public void FuturesMarketOrder_ReportsItsPosition_WithoutReconnect()

@@ -101,7 +101,7 @@ public class BracketsStrategiesTests
         Assert.Equal(TradingOperationResultStatus.Success, run.Result.Status);
     }
 
-    // job: after a close of the position that the connection refuses, the strategy still sizes the brackets to the
+    // after a close of the position that the connection refuses, the strategy still sizes the brackets to the
     // position when it grows
     [Fact]
     public void AdvancedBrackets_AfterARefusedClose_StillGrowTheBracketsWithThePosition()

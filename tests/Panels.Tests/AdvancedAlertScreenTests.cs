@@ -14,7 +14,7 @@ using HostAlertsManager = TradingPlatform.PresentationLayer.CustomActions.Alerts
 
 namespace Panels.Tests;
 
-/// <summary>The alerts manager's advanced (expression) editor (h/cond) on 007's expression container editor.</summary>
+/// <summary>The alerts manager's advanced (expression) editor on 007's expression container editor.</summary>
 public class AdvancedAlertScreenTests
 {
     private static object Field(object owner, string name, Type type = null)

@@ -9,7 +9,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow;
 
 namespace Panels.Tests;
 
-// 007's chart info area (h/chartinfo, wave 4): the on-chart buttons, the info window's item components, the chart template
+// 007's chart info area: the on-chart buttons, the info window's item components, the chart template
 // managers and the cursor-attached info window's placement, on a headless chart (its classes are internal: reflection).
 public class ChartInfoTests
 {

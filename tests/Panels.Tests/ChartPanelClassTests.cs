@@ -45,7 +45,7 @@ public class ChartPanelTestVendor : Vendor
     }
 }
 
-// 046's ChartPanel class (h/chartpanel, wave 3), opened as the host opens it on a headless window.
+// 046's ChartPanel class, opened as the host opens it on a headless window.
 public class ChartPanelClassTests
 {
     /// <summary>Forwards to the installed host; its branding names the application (the chart's styles read it).</summary>

@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer.Chart;
 
 namespace Panels.Tests;
 
-// 046's ChartPanel (h/chartpanel): the pieces in the build. The panel's partials are still out (see Panels.csproj).
+// 046's ChartPanel folder: its favourite drawings manager.
 public class ChartPanelTests
 {
     // A drawing tool added to the favourites is kept in the saved settings (the chart panel's general settings group

@@ -5,7 +5,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace Panels.Tests;
 
-/// <summary>007's chart leftovers (h/chartrest): drawings and views brought in after the chart centre.</summary>
+/// <summary>007's chart leftovers: drawings and views brought in after the chart centre.</summary>
 public class ChartRestTests
 {
     // the host, and the fonts the drawings take (Resources.Initialize needs the hidden font family name, a marker here)

@@ -6,7 +6,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 
 namespace Panels.Tests;
 
-// 007's chart classes in place of the ones written for them (h/chart20), on the VWAP tests' headless chart.
+// 007's chart classes in place of the ones written for them, on the VWAP tests' headless chart.
 public class ChartTwinsTests : IDisposable
 {
     private readonly List<Chart> charts = new();

@@ -8,7 +8,7 @@ using TradingPlatform.PresentationLayer.Plugins.ViewControllers.Condition;
 
 namespace Panels.Tests;
 
-/// <summary>007's condition editor (h/cond): a notification category's filter (a SettingItemCondition) edited in the
+/// <summary>007's condition editor: a notification category's filter (a SettingItemCondition) edited in the
 /// settings screen's container, applied back to the category.</summary>
 public class ConditionEditorTests
 {

@@ -9,7 +9,7 @@ using TradingPlatform.PresentationLayer.Renderers.Table;
 
 namespace Panels.Tests;
 
-/// <summary>The sessions manager (h/sessions): templates made in its template screen and assigned in its assignment screen.</summary>
+/// <summary>The sessions manager: templates made in its template screen and assigned in its assignment screen.</summary>
 public class CustomSessionsManagerTests
 {
     /// <summary>The host while a screen acts: the commands it sends are kept, the rest goes to the headless host.</summary>

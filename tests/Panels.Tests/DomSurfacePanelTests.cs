@@ -4,7 +4,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface;
 
 namespace Panels.Tests;
 
-// 046's DOM surface and order flow surface panels (h/dompanel, wave 3): ChartPanels opened through their PluginInfo.
+// 046's DOM surface and order flow surface panels: ChartPanels opened through their PluginInfo.
 public class DomSurfacePanelTests
 {
     private static (DomSurfaceTestVendor Vendor, Symbol Symbol) Market(string id)

@@ -9,7 +9,7 @@ using static Panels.Tests.CustomSessionsManagerTests;
 
 namespace Panels.Tests;
 
-/// <summary>The historical symbols screen (h/sessions): the history a historical symbol stores, per aggregation, and its removal.</summary>
+/// <summary>The historical symbols screen: the history a historical symbol stores, per aggregation, and its removal.</summary>
 public class HistoricalSymbolsManagerTests
 {
     private static readonly DateTime From = new(2024, 3, 4, 10, 0, 0, DateTimeKind.Utc);

@@ -22,7 +22,7 @@ public class HistoryTasksTests
         var symbol = OpsMarket.Vendor.AddSymbol("EXP" + Guid.NewGuid().ToString("N")[..6], 100, 101);
         var from = new DateTime(2024, 3, 4, 10, 0, 0, DateTimeKind.Utc);
         var request = new HistoryRequestParameters { Symbol = symbol, Aggregation = new HistoryAggregationTime(Period.MIN1, HistoryType.Last), FromTime = from, ToTime = from.AddMinutes(3) };
-        string path = Path.Combine(Path.GetTempPath(), "p046a-" + Guid.NewGuid().ToString("N"), "bars.csv");
+        string path = Path.Combine(Path.GetTempPath(), "panels-" + Guid.NewGuid().ToString("N"), "bars.csv");
         var file = (IHistoryDataReceiver)Activator.CreateInstance(Panels.GetType("HistoryExporterPlugin.ExportHistoryCsvFile")!, path, typeof(HistoryItemBar))!;
 
         RunToEnd(new ImportHistoryTask(new HistoryDataSymbolProvider(symbol, request), file));
@@ -44,7 +44,7 @@ public class HistoryTasksTests
     [Fact]
     public void History_import_from_file_reads_trades_of_a_csv_file_into_the_receiver()
     {
-        string path = Path.Combine(Path.GetTempPath(), "p046a-" + Guid.NewGuid().ToString("N") + ".csv");
+        string path = Path.Combine(Path.GetTempPath(), "panels-" + Guid.NewGuid().ToString("N") + ".csv");
         File.WriteAllLines(path, new[] { "Date/Time;Price;Volume", "2024-01-02 10:00:00;1.5;3", "2024-01-02 10:00:01;1.75;2" });
         var parser = Activator.CreateInstance(Panels.GetType("HistoryImportFromFileScreenPlugin.ImportHistoryCSVFileParser")!, true)!;
         parser.GetType().GetProperty("ResultPeriod")!.SetValue(parser, Period.TICK1);

@@ -4,7 +4,7 @@ using TradingPlatform.PresentationLayer.Plugins.Hotkeys;
 
 namespace Panels.Tests;
 
-/// <summary>The ladder's hotkeys (046 LadderViewPanelPlugins/HotKeys, h/ladder): each runs its action on the focused ladder.</summary>
+/// <summary>The ladder's hotkeys (046 LadderViewPanelPlugins/HotKeys): each runs its action on the focused ladder.</summary>
 public class LadderHotkeysTests
 {
     /// <summary>Records the handler methods a hotkey calls (the ladder panel's handler interface is internal).</summary>

@@ -16,7 +16,7 @@ namespace Panels.Tests;
 [CollectionDefinition(nameof(MarketDepthPanelTests), DisableParallelization = true)]
 public class MarketDepthPanelCollection { }
 
-// 046's market depth panel (Level 2) on 007's MarketDepthControl (h/mdcontrol, wave 4).
+// 046's market depth panel (Level 2) on 007's MarketDepthControl.
 [Collection(nameof(MarketDepthPanelTests))]
 public class MarketDepthPanelTests
 {

@@ -12,7 +12,7 @@ using VersionManagerState = TradingPlatform.PresentationLayer.VersionManagerStat
 
 namespace Panels.Tests;
 
-/// <summary>The notification center (h/notif): what the core raises (vendors' notices, trading requests and their
+/// <summary>The notification center: what the core raises (vendors' notices, trading requests and their
 /// answers, trading signals) becomes its notices, sorted into the user's categories.</summary>
 public class NotificationCenterTests
 {

@@ -7,7 +7,7 @@ using TradingPlatform.PresentationLayer.Plugins;
 
 namespace Panels.Tests;
 
-/// <summary>The option analytics main panel (h/optmain): opened by the host on an option of the options test vendor.</summary>
+/// <summary>The option analytics main panel: opened by the host on an option of the options test vendor.</summary>
 public class OptionAnalyticsMainPanelTests
 {
     private static Symbol Call100 => Core.Instance.GetStrikes(Core.Instance.GetOptionSeries(OptionsMarket.Underlier).Single())

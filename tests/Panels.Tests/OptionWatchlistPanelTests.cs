@@ -9,7 +9,7 @@ using TradingPlatform.PresentationLayer.Plugins;
 
 namespace Panels.Tests;
 
-/// <summary>The option watchlist (h/optionwatch): opened by the host on the options test vendor's underlier.</summary>
+/// <summary>The option watchlist: opened by the host on the options test vendor's underlier.</summary>
 public class OptionWatchlistPanelTests
 {
     /// <summary>What a lookup or watchlist row hands over when its symbols are dropped on the panel.</summary>

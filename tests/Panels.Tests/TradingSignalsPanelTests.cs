@@ -4,7 +4,7 @@ using TradingPlatform.PresentationLayer.Plugins;
 
 namespace Panels.Tests;
 
-/// <summary>Trading signals (h/notif): published by a connection's vendor, kept by the core while the connection is up,
+/// <summary>Trading signals: published by a connection's vendor, kept by the core while the connection is up,
 /// shown by the signals panel, the details screen and the notification center.</summary>
 public class TradingSignalsPanelTests
 {

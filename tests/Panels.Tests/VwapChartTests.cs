@@ -77,7 +77,7 @@ public class VwapTestVendor : Vendor
     }
 }
 
-// 007's VWAP (h/vwap, wave 4): the chart's VWAP renderer (line, bands, forward extensions) and the VWAP drawing on a headless chart.
+// 007's VWAP: the chart's VWAP renderer (line, bands, forward extensions) and the VWAP drawing on a headless chart.
 public class VwapChartTests
 {
     /// <summary>A headless window whose controls are 800 × 500 (the chart lays its bars out in its control's bounds).</summary>

@@ -10,7 +10,7 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
 namespace PresentationLayer.Tests;
 
-/// <summary>The setting editors of h/editors: hotkeys, P/L alerts, the ladder's size calculators.</summary>
+/// <summary>The setting editors of hotkeys, P/L alerts, the ladder's size calculators.</summary>
 public class EditorsTests
 {
     private static readonly Assembly Plugins = typeof(SettingItemViewController).Assembly;
@@ -149,7 +149,7 @@ public class EditorsTests
         Assert.Equal(alert, edited);
         Assert.Equal(60, alert.TimeInSeconds);
     }
-    // h/edit20: a connection's OAuth setting (035's miriNex makes one) gets the OAuth row, whose check box keeps the
+    // a connection's OAuth setting (035's miriNex makes one) gets the OAuth row, whose check box keeps the
     // sign-in's saved tokens in use; it was an unknown kind before.
     [Fact]
     public void OAuthRowOfConnectionSettingsKeepsTheSavedTokensInUse()
@@ -168,7 +168,7 @@ public class EditorsTests
         Assert.Equal(1, changes);
     }
 
-    // h/edit20: an iconed action (the expression builders' remove/settings buttons) gets src/_'s icon button, which shows
+    // an iconed action (the expression builders' remove/settings buttons) gets src/_'s icon button, which shows
     // its icon and runs the action when clicked (the plain action editor had it before).
     [Fact]
     public void IconedActionEditorShowsItsIconAndRunsItsAction()

@@ -6,7 +6,7 @@ using TradingPlatform.PresentationLayer.Plugins.ViewControllers;
 
 namespace PresentationLayer.Tests;
 
-// The hotkeys editor's rows are src/_'s HotkeyItemViewController (h/chart20): a row per hotkey with its name, its
+// The hotkeys editor's rows are src/_'s HotkeyItemViewController: a row per hotkey with its name, its
 // modifier chips and its key chip; the row's save button is the list's clearing of its key.
 public class HotkeyRowTests
 {

@@ -4,7 +4,7 @@ using TradingPlatform.PresentationLayer.Renderers.LadderView.Triggers;
 
 namespace PresentationLayer.Tests;
 
-/// <summary>The ladder's model base and aggregation triggers (h/ladder).</summary>
+/// <summary>The ladder's model base and aggregation triggers.</summary>
 public class LadderTests
 {
     [Fact]
