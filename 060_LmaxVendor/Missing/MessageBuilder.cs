@@ -17,6 +17,6 @@ namespace LMAXVendor
         internal const string DledDecSeparator = "{DledDecSeparator}";
 
         internal static Report Build(ReportRequestParameters parameters, LmaxClient client, LmaxModule module, LmaxHelper helper, string accountName) =>
-            LMAXReport.BuildTradesReport(parameters, client, (낗.낗낞)module, (낗.낗냅)helper, accountName);
+            LMAXReport.BuildTradesReport(parameters, client, (낗.AccountSiteAccount)module, (낗.TradingSiteAccount)helper, accountName);
     }
 }

@@ -1,8 +1,8 @@
 // The part names the browser accounts' pieces under other names in its files: the sign-in details (ConnectionParameters,
-// the vendor's 낗냓), a position read from the trading site (PositionRecord, 낗냷), and, in AccountMessageGenerator, the
+// the vendor's BrowserSignIn), a position read from the trading site (PositionRecord, WebPositionRecord), and, in AccountMessageGenerator, the
 // trading site's helper (LmaxHelper: WebSiteHelper) and the account site (LmaxModule: LmaxFxAccount).
-global using ConnectionParameters = 낗.낗냓;
-global using PositionRecord = 낗.낗냷;
+global using ConnectionParameters = 낗.BrowserSignIn;
+global using PositionRecord = 낗.WebPositionRecord;
 global using LmaxHelper = LmaxVendor.WebSiteHelper;
 global using LmaxModule = LMAXVendor.LmaxFxAccount;
 using LMAXVendor;

@@ -27,7 +27,7 @@ namespace 낗
     }
 
     /// <summary>The browser accounts' start (LmaxAccount.Initialize) and the pages' CSV split (LmaxAccount.ParseCsv).</summary>
-    internal interface 낗낪
+    internal interface IBrowserAccount
     {
         void 낒();
 
@@ -35,9 +35,9 @@ namespace 낗
     }
 
     /// <summary>Sign-in details of the browser accounts (their ConnectionParameters).</summary>
-    internal sealed class 낗냓
+    internal sealed class BrowserSignIn
     {
-        public 낗냓(string userName, string password, bool isDemo)
+        public BrowserSignIn(string userName, string password, bool isDemo)
         {
             UserName = userName;
             Password = password;
@@ -50,9 +50,9 @@ namespace 낗
     }
 
     /// <summary>An open position read from the web trading site (PositionRecord).</summary>
-    internal sealed class 낗냷
+    internal sealed class WebPositionRecord
     {
-        public 낗냷(string positionId, string symbol, double qty, DateTime openTime, double openPrice)
+        public WebPositionRecord(string positionId, string symbol, double qty, DateTime openTime, double openPrice)
         {
             PositionId = positionId;
             Symbol = symbol;
@@ -72,17 +72,17 @@ namespace 낗
     /// The trading site's browser account (WebSiteHelper) under the names the vendor calls; its pages (the tests, which
     /// have no browser window, give the broker's exports here).
     /// </summary>
-    internal class 낗냅 : LmaxVendor.WebSiteHelper, 낗낪
+    internal class TradingSiteAccount : LmaxVendor.WebSiteHelper, IBrowserAccount
     {
-        void 낗낪.낒() => Initialize();
+        void IBrowserAccount.낒() => Initialize();
 
-        internal ConnectionResult 낿(낗냓 parameters, CancellationToken token) => Connect(parameters, token);
+        internal ConnectionResult 낿(BrowserSignIn parameters, CancellationToken token) => Connect(parameters, token);
 
         internal void 넌() => Disconnect();
 
         internal PingResult 낰() => Ping();
 
-        internal Dictionary<string, 낗냷> 낒() => GetOpenPositions();
+        internal Dictionary<string, WebPositionRecord> 낒() => GetOpenPositions();
 
         internal double 낒(string instrument) => GetMidPrice(instrument);
 
@@ -93,11 +93,11 @@ namespace 낗
     /// The account site's browser account (LmaxFxAccount) under the names the vendor calls; its statement (the tests,
     /// which have no browser window, give the broker's records here).
     /// </summary>
-    internal class 낗낞 : LmaxFxAccount, 낗낪
+    internal class AccountSiteAccount : LmaxFxAccount, IBrowserAccount
     {
-        void 낗낪.낒() => Initialize();
+        void IBrowserAccount.낒() => Initialize();
 
-        internal ConnectionResult 낿(낗냓 parameters, CancellationToken token) => Connect(parameters, token);
+        internal ConnectionResult 낿(BrowserSignIn parameters, CancellationToken token) => Connect(parameters, token);
 
         internal void 넌() => Disconnect();
 
@@ -105,7 +105,7 @@ namespace 낗
     }
 
     /// <summary>A symbol's quote subscription state (OrderBookEventState): level one, all levels, the last book event.</summary>
-    internal sealed class 낗널
+    internal sealed class QuoteSubscriptionState
     {
         private readonly OrderBookEventState state = new OrderBookEventState();
 
@@ -117,9 +117,9 @@ namespace 낗
     }
 
     /// <summary>A position's stop-loss and take-profit offsets (PricePair: first the stop-loss, second the take-profit).</summary>
-    internal sealed class 낗넂 : PricePair
+    internal sealed class SlTpOffsets : PricePair
     {
-        public 낗넂(decimal? stopLossOffset, decimal? takeProfitOffset) : base(stopLossOffset, takeProfitOffset) { }
+        public SlTpOffsets(decimal? stopLossOffset, decimal? takeProfitOffset) : base(stopLossOffset, takeProfitOffset) { }
 
         internal decimal? 낒낼낸 { get => FirstPrice; set => FirstPrice = value; }
 
@@ -127,10 +127,10 @@ namespace 낗
     }
 
     /// <summary>An entry of a price pair; nothing in the part reads its members.</summary>
-    internal sealed class 낗냏 { }
+    internal sealed class PricePairEntry { }
 
     /// <summary>A queued history request (HistoryRequestItem).</summary>
-    internal sealed class 낗냙 : HistoryRequestItem
+    internal sealed class QueuedHistoryRequest : HistoryRequestItem
     {
         internal HistoryRequestParameters 낒낼낵 { get => Parameters; set => Parameters = value; }
 
@@ -138,13 +138,13 @@ namespace 낗
     }
 
     /// <summary>The history request queue (HistoryRequestProcessor).</summary>
-    internal sealed class 낗넅 : HistoryRequestProcessor
+    internal sealed class HistoryRequestQueue : HistoryRequestProcessor
     {
         internal Func<HistoryRequestParameters, IList<IHistoryItem>> 낒낼낡 { get => HistoryLoader; set => HistoryLoader = value; }
     }
 
     /// <summary>The position event queue (OpenPositionUpdateProcessor).</summary>
-    internal sealed class 낗낧
+    internal sealed class PositionEventQueue
     {
         private readonly OpenPositionUpdateProcessor processor = new OpenPositionUpdateProcessor();
 
@@ -158,7 +158,7 @@ namespace 낗
     }
 
     /// <summary>The time zone lookup (TimeZoneUtility): a zone name to the system's zone, null when unknown.</summary>
-    internal static class 낗냢
+    internal static class TimeZoneLookup
     {
         internal static TimeZoneInfo 낿(string timeZoneId)
         {
@@ -176,17 +176,17 @@ namespace 낗
     }
 
     /// <summary>The statement language of the account site's statement.</summary>
-    internal enum 낗냛 { 낒낼낟, 낒낼남, 낒낼냆, 낒낼냘, 낒낼낺, 낒낼날 }
+    internal enum StatementLanguage { 낒낼낟, 낒낼남, 낒낼냆, 낒낼냘, 낒낼낺, 낒낼날 }
 
     /// <summary>The account refresher (AccountMessageGenerator): balance, funds and margin each second, the day's P/L.</summary>
-    internal sealed class 낗낱 : AccountMessageGenerator
+    internal sealed class AccountRefresher : AccountMessageGenerator
     {
-        public 낗낱(LmaxClient client, 낗냅 siteHelper, 낗낞 accountSite, LMAXVendor.LMAXVendor vendor, string login)
+        public AccountRefresher(LmaxClient client, TradingSiteAccount siteHelper, AccountSiteAccount accountSite, LMAXVendor.LMAXVendor vendor, string login)
             : base(client, siteHelper, accountSite, vendor, login) { }
     }
 
     /// <summary>The toolkit (LMAXToolKit) under the names the vendor calls.</summary>
-    internal static class 낗냌
+    internal static class VendorToolKit
     {
         /// <summary>Currency pairs that are crypto.</summary>
         internal static IEnumerable<string> 낒낼냼 => LMAXToolKit.cryptoCurrencies;
@@ -224,24 +224,24 @@ namespace 낗
     }
 
     /// <summary>The report builders (LMAXReport) under the names the vendor calls.</summary>
-    internal static class 낗냲
+    internal static class ReportBuilders
     {
-        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, ICollection<MessageSymbol> symbols) =>
+        internal static Report 낿(ReportRequestParameters parameters, TradingSiteAccount loader, ICollection<MessageSymbol> symbols) =>
             LMAXReport.BuildOrdersHistoryReport(parameters, loader, symbols);
 
-        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges) =>
+        internal static Report 낿(ReportRequestParameters parameters, TradingSiteAccount loader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges) =>
             LMAXReport.BuildAccountStatementReport(parameters, loader, out chargesBySymbol, collectCharges);
 
         internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, string accountName, Dictionary<string, Dictionary<double, double>> chargesBySymbol) =>
             LMAXReport.BuildFixTradesReport(parameters, client, accountName, chargesBySymbol);
 
-        internal static Report 낿(ReportRequestParameters parameters, 낗낞 tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol) =>
+        internal static Report 낿(ReportRequestParameters parameters, AccountSiteAccount tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol) =>
             LMAXReport.BuildCsvTradesReport(parameters, tradesLoader, culture, accountName, client, chargesBySymbol);
 
-        internal static Report 낿(ReportRequestParameters parameters, 낗냅 loader, string accountName) =>
+        internal static Report 낿(ReportRequestParameters parameters, TradingSiteAccount loader, string accountName) =>
             LMAXReport.BuildTradesExportReport(parameters, loader, accountName);
 
-        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, 낗낞 tradesLoader, 낗냅 loader, string accountName) =>
+        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, AccountSiteAccount tradesLoader, TradingSiteAccount loader, string accountName) =>
             LMAXReport.BuildTradesReport(parameters, client, tradesLoader, loader, accountName);
     }
 }

@@ -19,7 +19,7 @@ public sealed class AccountSiteTests
     [Fact]
     public void Ping_OfTheSignedInSite_IsAnsweredByItsHost()
     {
-        var site = new 낗.낗냅();
+        var site = new 낗.TradingSiteAccount();
         // Signed out (no site address yet) the web ping says disconnected, which the vendor's Ping passes over to the heartbeat.
         Assert.Equal(PingEnum.Disconnected, site.낰().State);
 

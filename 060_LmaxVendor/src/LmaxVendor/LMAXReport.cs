@@ -23,13 +23,13 @@ namespace LMAXVendor
     /// </summary>
     static class LMAXReport
     {
-        internal static Report BuildOrdersHistoryReport(ReportRequestParameters parameters, 낗냅 reportLoader, ICollection<MessageSymbol> symbols)
+        internal static Report BuildOrdersHistoryReport(ReportRequestParameters parameters, TradingSiteAccount reportLoader, ICollection<MessageSymbol> symbols)
         {
             Report report = new Report();
 
             try {
                 string csv = reportLoader.낿(parameters, a.w.낒냮());
-                List<string[]> lines = 낗낪.낒(csv);
+                List<string[]> lines = IBrowserAccount.낒(csv);
 
                 if (lines != null && lines.Count > 1) {
 
@@ -87,7 +87,7 @@ namespace LMAXVendor
                                     }
                                 case ComparingType.Double: {
                                         try {
-                                            double number = 낗냌.낿(text);
+                                            double number = VendorToolKit.낿(text);
                                             value = number;
 
                                             // A zero value keeps its raw text and gets no
@@ -154,14 +154,14 @@ namespace LMAXVendor
         /// chargesBySymbol maps symbol name to order id to charge amount. It is always assigned,
         /// even when loading fails, so callers can use it without a null check.
         /// </summary>
-        internal static Report BuildAccountStatementReport(ReportRequestParameters parameters, 낗냅 reportLoader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges)
+        internal static Report BuildAccountStatementReport(ReportRequestParameters parameters, TradingSiteAccount reportLoader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges)
         {
             Report report = new Report();
             chargesBySymbol = new Dictionary<string, Dictionary<double, double>>();
 
             try {
 
-                List<string[]> lines = 낗낪.낒(reportLoader.낿(parameters, a.w.낒냴()));
+                List<string[]> lines = IBrowserAccount.낒(reportLoader.낿(parameters, a.w.낒냴()));
                 if (lines.Count > 1) {
                     // Raw columns 6 and 7 have no report column. Skipping them keeps columnIndex
                     // aligned with the six columns added above.
@@ -179,7 +179,7 @@ namespace LMAXVendor
                     // The statement language is detected from the header text of the description
                     // column. The regexes and entry-type strings used later all depend on that
                     // choice, and an unknown header falls back to the first language.
-                    낗냛 language = GetStatementLanguage(lines[0][descriptionIndex]);
+                    StatementLanguage language = GetStatementLanguage(lines[0][descriptionIndex]);
 
                     Regex orderIdRegex = new Regex(GetOrderIdPattern(language) + a.w.낒냖());
                     for (int rowIndex = 1; rowIndex < lines.Count; rowIndex++) {
@@ -201,7 +201,7 @@ namespace LMAXVendor
                                     }
                                 case ComparingType.Double: {
                                         try {
-                                            value = 낗냌.낿(text);
+                                            value = VendorToolKit.낿(text);
                                         } catch {
                                             value = 0.0;
                                         }
@@ -233,10 +233,10 @@ namespace LMAXVendor
                                     var orderIdMatch = orderIdRegex.Match(description);
                                     // When the description holds no order id, the charge is filed
                                     // under key 0.0.
-                                    double orderId = orderIdMatch.Success ? 낗냌.낿(orderIdMatch.Groups[a.w.낒냄()].Value) : 0.0;
+                                    double orderId = orderIdMatch.Success ? VendorToolKit.낿(orderIdMatch.Groups[a.w.낒냄()].Value) : 0.0;
                                     // Charge amount is column 5 minus column 4, and an empty cell
                                     // counts as 0. With 5 = "" and 4 = "1.5" the amount is -1.5.
-                                    double amount = (string.IsNullOrEmpty(lines[rowIndex][5]) ? 0 : 낗냌.낿(lines[rowIndex][5])) - (string.IsNullOrEmpty(lines[rowIndex][4]) ? 0 : 낗냌.낿(lines[rowIndex][4]));
+                                    double amount = (string.IsNullOrEmpty(lines[rowIndex][5]) ? 0 : VendorToolKit.낿(lines[rowIndex][5])) - (string.IsNullOrEmpty(lines[rowIndex][4]) ? 0 : VendorToolKit.낿(lines[rowIndex][4]));
 
                                     if (!chargesBySymbol.TryGetValue(symbolName, out var symbolCharges)) {
                                         symbolCharges = new Dictionary<double, double>();
@@ -269,16 +269,16 @@ namespace LMAXVendor
         /// Maps the description header text to a statement language. Anything unrecognised falls
         /// back to the first language.
         /// </summary>
-        private static 낗냛
+        private static StatementLanguage
             GetStatementLanguage(string header)
         {
-            낗냛 language =
-                header == a.w.낒냠() ? 낗냛.낒낼낟 :
-                header == a.w.낒낔() ? 낗냛.낒낼남 :
-                header == a.w.낒냩() ? 낗냛.낒낼냆 :
-                header == a.w.낒냗() ? 낗냛.낒낼냘 :
-                header == a.w.낒냿() ? 낗냛.낒낼낺 :
-                낗냛.낒낼낟;
+            StatementLanguage language =
+                header == a.w.낒냠() ? StatementLanguage.낒낼낟 :
+                header == a.w.낒낔() ? StatementLanguage.낒낼남 :
+                header == a.w.낒냩() ? StatementLanguage.낒낼냆 :
+                header == a.w.낒냗() ? StatementLanguage.낒낼냘 :
+                header == a.w.낒냿() ? StatementLanguage.낒낼낺 :
+                StatementLanguage.낒낼낟;
 
             return language;
         }
@@ -287,15 +287,15 @@ namespace LMAXVendor
         /// The fallback language shares its order-id pattern with the first language. Any other
         /// value gets a separate default pattern.
         /// </summary>
-        private static string GetOrderIdPattern(낗냛 language)
+        private static string GetOrderIdPattern(StatementLanguage language)
         {
             string pattern =
-                language == 낗냛.낒낼낟 ? a.w.낒낫() :
-                language == 낗냛.낒낼남 ? a.w.낒넊() :
-                language == 낗냛.낒낼냆 ? a.w.낒냃() :
-                language == 낗냛.낒낼냘 ? a.w.낒냒() :
-                language == 낗냛.낒낼낺 ? a.w.낒넇() :
-                language == 낗냛.낒낼날 ? a.w.낒낫() :
+                language == StatementLanguage.낒낼낟 ? a.w.낒낫() :
+                language == StatementLanguage.낒낼남 ? a.w.낒넊() :
+                language == StatementLanguage.낒낼냆 ? a.w.낒냃() :
+                language == StatementLanguage.낒낼냘 ? a.w.낒냒() :
+                language == StatementLanguage.낒낼낺 ? a.w.낒넇() :
+                language == StatementLanguage.낒낼날 ? a.w.낒낫() :
                 a.w.낒냾();
 
             return pattern;
@@ -304,15 +304,15 @@ namespace LMAXVendor
         /// <summary>
         /// Returns true only when the entry type exactly matches that language's charge label.
         /// </summary>
-        private static bool IsChargeEntry(string entryType, 낗냛 language)
+        private static bool IsChargeEntry(string entryType, StatementLanguage language)
         {
             bool isCharge =
-                language == 낗냛.낒낼낟 && a.w.낒낖() == entryType ? true :
-                language == 낗냛.낒낼남 && a.w.낒넃() == entryType ? true :
-                language == 낗냛.낒낼냆 && a.w.낒냔() == entryType ? true :
-                language == 낗냛.낒낼냘 && a.w.낒냦() == entryType ? true :
-                language == 낗냛.낒낼낺 && a.w.낒냳() == entryType ? true :
-                language == 낗냛.낒낼날 && a.w.낒낖() == entryType ? true :
+                language == StatementLanguage.낒낼낟 && a.w.낒낖() == entryType ? true :
+                language == StatementLanguage.낒낼남 && a.w.낒넃() == entryType ? true :
+                language == StatementLanguage.낒낼냆 && a.w.낒냔() == entryType ? true :
+                language == StatementLanguage.낒낼냘 && a.w.낒냦() == entryType ? true :
+                language == StatementLanguage.낒낼낺 && a.w.낒냳() == entryType ? true :
+                language == StatementLanguage.낒낼날 && a.w.낒낖() == entryType ? true :
                 false;
 
             return isCharge;
@@ -401,12 +401,12 @@ namespace LMAXVendor
                         // If the instrument is not found, the row ends without its two last charge
                         // cells and is shorter than the column list.
                         if (instrument != null) {
-                            double commission = 낗냌.낿(instrument, trades[i].LastQty, (decimal)trades[i].LastQty * trades[i].LastPx * instrument.Contract.ContractSize, (decimal)trades[i].LastQty);
+                            double commission = VendorToolKit.낿(instrument, trades[i].LastQty, (decimal)trades[i].LastQty * trades[i].LastPx * instrument.Contract.ContractSize, (decimal)trades[i].LastQty);
                             // The computed commission is negated, so it is shown as a cost.
                             commission *= -1;
 
                             row.AddCell(commission);
-                            row.AddCell(낗냌.낿(chargesBySymbol, trades[i].OrderID, trades[i].LastQty));
+                            row.AddCell(VendorToolKit.낿(chargesBySymbol, trades[i].OrderID, trades[i].LastQty));
                         }
 
                     }
@@ -420,7 +420,7 @@ namespace LMAXVendor
             return report;
         }
 
-        internal static Report BuildCsvTradesReport(ReportRequestParameters parameters, 낗낞 tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol = null)
+        internal static Report BuildCsvTradesReport(ReportRequestParameters parameters, AccountSiteAccount tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol = null)
         {
             Report report = new Report();
 
@@ -467,8 +467,8 @@ namespace LMAXVendor
                         continue;
 
                     string instrumentName = lines[rowIndex][7];
-                    double price = 낗냌.낿(lines[rowIndex][4].ToLower());
-                    double quantity = 낗냌.낿(lines[rowIndex][3].ToLower());
+                    double price = VendorToolKit.낿(lines[rowIndex][4].ToLower());
+                    double quantity = VendorToolKit.낿(lines[rowIndex][3].ToLower());
                     string orderId = lines[rowIndex][9];
 
                     Instrument instrument = client.낒(instrumentName.ToUpper());
@@ -495,11 +495,11 @@ namespace LMAXVendor
                             // Commission is computed on the absolute quantity, so sells are not
                             // negated twice. The charge lookup still receives the signed quantity.
                             double absQuantity = Math.Abs(quantity);
-                            double commission = 낗냌.낿(instrument, absQuantity, (decimal)absQuantity * (decimal)price * instrument.Contract.ContractSize, (decimal)absQuantity);
+                            double commission = VendorToolKit.낿(instrument, absQuantity, (decimal)absQuantity * (decimal)price * instrument.Contract.ContractSize, (decimal)absQuantity);
                             commission *= -1;
 
                             row.AddCell(commission);
-                            row.AddCell(낗냌.낿(chargesBySymbol, orderId, quantity));
+                            row.AddCell(VendorToolKit.낿(chargesBySymbol, orderId, quantity));
                         }
 
                     }
@@ -514,12 +514,12 @@ namespace LMAXVendor
 
         }
 
-        internal static Report BuildTradesExportReport(ReportRequestParameters parameters, 낗냅 reportLoader, string accountName)
+        internal static Report BuildTradesExportReport(ReportRequestParameters parameters, TradingSiteAccount reportLoader, string accountName)
         {
             Report report = new Report();
 
             try {
-                var lines = 낗낪.낒(reportLoader.낿(parameters, a.w.낒냮()));
+                var lines = IBrowserAccount.낒(reportLoader.낿(parameters, a.w.낒냮()));
 
                 if (lines.Count > 1) {
 
@@ -550,9 +550,9 @@ namespace LMAXVendor
                         ReportRow row = new ReportRow();
 
                         string instrumentName = lines[rowIndex][3];
-                        double limitPrice = 낗냌.낿(lines[rowIndex][12]);
-                        double stopPrice = 낗냌.낿(lines[rowIndex][13]);
-                        double quantity = 낗냌.낿(lines[rowIndex][11].ToLower());
+                        double limitPrice = VendorToolKit.낿(lines[rowIndex][12]);
+                        double stopPrice = VendorToolKit.낿(lines[rowIndex][13]);
+                        double quantity = VendorToolKit.낿(lines[rowIndex][11].ToLower());
                         string orderType = lines[rowIndex][10];
                         // The order type is overridden when it contains the marker text, or when
                         // both limit and stop prices are set and differ.
@@ -599,7 +599,7 @@ namespace LMAXVendor
             return report;
         }
 
-        internal static Report BuildTradesReport(ReportRequestParameters parameters, LmaxClient client, 낗낞 tradesLoader, 낗냅 reportLoader, string accountName)
+        internal static Report BuildTradesReport(ReportRequestParameters parameters, LmaxClient client, AccountSiteAccount tradesLoader, TradingSiteAccount reportLoader, string accountName)
         {
             Dictionary<string, Dictionary<double, double>> chargesBySymbol;
             // The statement is loaded first only to collect charges, and its report is discarded.

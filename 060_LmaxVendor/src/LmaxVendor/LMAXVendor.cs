@@ -149,14 +149,14 @@ namespace LMAXVendor
         /// </summary>
         private readonly LmaxClient lmaxClient;
 
-        private readonly Shared.낗냅 instrumentResolver;
+        private readonly Shared.TradingSiteAccount instrumentResolver;
 
-        private readonly Shared.낗낞 baOrdersWorker;
+        private readonly Shared.AccountSiteAccount baOrdersWorker;
 
         /// <summary>
         /// PnL
         /// </summary>
-        private readonly Shared.낗낱 pnlCalculater;
+        private readonly Shared.AccountRefresher pnlCalculater;
 
         /// <summary>
         /// Request id
@@ -186,7 +186,7 @@ namespace LMAXVendor
         /// <summary>
         /// Subscribe symbols 
         /// </summary>
-        private readonly ConcurrentDictionary<string, Shared.낗널> subscriptions; // key - symbol id
+        private readonly ConcurrentDictionary<string, Shared.QuoteSubscriptionState> subscriptions; // key - symbol id
 
         /// <summary>
         /// Opened positions
@@ -194,7 +194,7 @@ namespace LMAXVendor
         /// </summary>
         private readonly ConcurrentDictionary<string, Dictionary<string, MessageOpenPosition>> openPositions;
 
-        private readonly ConcurrentDictionary<string, Shared.낗넂> slTpOffsets;
+        private readonly ConcurrentDictionary<string, Shared.SlTpOffsets> slTpOffsets;
 
         private readonly ConcurrentDictionary<string, string> instructionIds; // key - orderId, value - instructionId
 
@@ -208,7 +208,7 @@ namespace LMAXVendor
 
         public MessageAccount AccountMessage { get; private set; }
 
-        private Shared.낗넅 HistoryRequestResolver { get; set; }
+        private Shared.HistoryRequestQueue HistoryRequestResolver { get; set; }
 
         private DayBarMessageFromHistoryCreator dayBarCreator;
 
@@ -225,7 +225,7 @@ namespace LMAXVendor
 
         private long startTrackTicks;
 
-        private readonly Shared.낗낧 evBatcher;
+        private readonly Shared.PositionEventQueue evBatcher;
 
         private CancellationTokenSource cancellationTokenSource;
 
@@ -251,19 +251,19 @@ namespace LMAXVendor
 
             this.instrumentIds = new List<long>();
             this.symbols = new ConcurrentDictionary<string, MessageSymbol>();
-            this.subscriptions = new ConcurrentDictionary<string, Shared.낗널>();
+            this.subscriptions = new ConcurrentDictionary<string, Shared.QuoteSubscriptionState>();
             this.openPositions = new ConcurrentDictionary<string, Dictionary<string, MessageOpenPosition>>();
-            this.slTpOffsets = new ConcurrentDictionary<string, Shared.낗넂>();
+            this.slTpOffsets = new ConcurrentDictionary<string, Shared.SlTpOffsets>();
             this.instructionIds = new ConcurrentDictionary<string, string>();
             this.pendingTrades = new List<MessageTrade>();
             this.openOrders = new ConcurrentDictionary<string, MessageOpenOrder>();
             this.closedMarketOrders = new HashSet<string>();
 
-            this.instrumentResolver = new Shared.낗냅();
-            this.baOrdersWorker = new Shared.낗낞();
-            this.pnlCalculater = new Shared.낗낱(this.lmaxClient, this.instrumentResolver, this.baOrdersWorker, this, this.login);
+            this.instrumentResolver = new Shared.TradingSiteAccount();
+            this.baOrdersWorker = new Shared.AccountSiteAccount();
+            this.pnlCalculater = new Shared.AccountRefresher(this.lmaxClient, this.instrumentResolver, this.baOrdersWorker, this, this.login);
 
-            evBatcher = new Shared.낗낧
+            evBatcher = new Shared.PositionEventQueue
                             {
                                 낒낼낚 = ProcessPosition
                             };
@@ -393,7 +393,7 @@ namespace LMAXVendor
                 
                 if (useWebBrowser)
                 {
-                    Shared.낗냓 internalSetting = new Shared.낗냓(this.login, password, isTestConnection);
+                    Shared.BrowserSignIn internalSetting = new Shared.BrowserSignIn(this.login, password, isTestConnection);
 
                     if (token.IsCancellationRequested)
                     {
@@ -403,7 +403,7 @@ namespace LMAXVendor
                     }
 
                     // Connect via UI
-                    ((Shared.낗낪)this.instrumentResolver).낒();
+                    ((Shared.IBrowserAccount)this.instrumentResolver).낒();
                     ConnectionResult result = this.instrumentResolver.낿(internalSetting, token);
 
                     if (result.State == ConnectionState.Error)
@@ -420,7 +420,7 @@ namespace LMAXVendor
                                     loc._(a.w.날(), $"{nameof(LMAXVendor)}.{nameof(LMAXVendor.Connect)}"));
                         }
 
-                        ((Shared.낗낪)this.baOrdersWorker).낒();
+                        ((Shared.IBrowserAccount)this.baOrdersWorker).낒();
                         ConnectionResult brResult = this.baOrdersWorker.낿(internalSetting, token);
 
                         if (brResult.State == ConnectionState.Error)
@@ -430,7 +430,7 @@ namespace LMAXVendor
                     }                    
                 }
 
-                HistoryRequestResolver = new Shared.낗넅 { 낒낼낡 = this.LoadLowLevel1History };
+                HistoryRequestResolver = new Shared.HistoryRequestQueue { 낒낼낡 = this.LoadLowLevel1History };
                 
                 HistoryRequestResolver.Start();
 
@@ -716,7 +716,7 @@ namespace LMAXVendor
 
                 if (assetClass == a.w.냐())
                 {
-                    if (Shared.낗냌.낒낼냼.Contains(message.Name))
+                    if (Shared.VendorToolKit.낒낼냼.Contains(message.Name))
                     {
                         message.SymbolType = SymbolType.Crypto;
                         message.GroupId = a.w.냜();
@@ -730,7 +730,7 @@ namespace LMAXVendor
                 {
                     message.SymbolType = SymbolType.Crypto;
 
-                    if (Shared.낗냌.낒낼넄.Contains(message.Name))
+                    if (Shared.VendorToolKit.낒낼넄.Contains(message.Name))
                     {
                         message.GroupId = a.w.냻();
                     }
@@ -814,7 +814,7 @@ namespace LMAXVendor
                     }
                 }
                 
-                if (Shared.낗냌.낿(instrument))
+                if (Shared.VendorToolKit.낿(instrument))
                 {
                     message.SymbolAdditionalInfo.Add(new AdditionalInfoItem
                             {
@@ -888,8 +888,8 @@ namespace LMAXVendor
                                     {
                                         Sessions = new[]
                                                        {
-                                                           new Session(a.w.냯낽(), TimeSpan_To_TradingPlatformTimeSpan(instrument.Calendar.Open, Shared.낗냢.낿(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), TimeSpan_To_TradingPlatformTimeSpan(
-                                                                instrument.Calendar.Close, Shared.낗냢.낿(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), SessionType.Day, false)
+                                                           new Session(a.w.냯낽(), TimeSpan_To_TradingPlatformTimeSpan(instrument.Calendar.Open, Shared.TimeZoneLookup.낿(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), TimeSpan_To_TradingPlatformTimeSpan(
+                                                                instrument.Calendar.Close, Shared.TimeZoneLookup.낿(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), SessionType.Day, false)
                                                        },
                                         Days = instrument.Calendar.TradingDays.ToArray()
                                     }
@@ -905,11 +905,11 @@ namespace LMAXVendor
         {
             string symbolId = parameters.SymbolId;
 
-            Shared.낗널 temp;
+            Shared.QuoteSubscriptionState temp;
 
             if (!this.subscriptions.TryGetValue(symbolId, out temp))
             {
-                this.subscriptions[symbolId] = temp = new Shared.낗널();
+                this.subscriptions[symbolId] = temp = new Shared.QuoteSubscriptionState();
             }
 
             switch (parameters.SubscribeType)
@@ -954,7 +954,7 @@ namespace LMAXVendor
         {
             string symbolId = parameters.SymbolId;
 
-            Shared.낗널 temp;
+            Shared.QuoteSubscriptionState temp;
 
             if (!this.subscriptions.TryGetValue(symbolId, out temp))
             {
@@ -990,10 +990,10 @@ namespace LMAXVendor
 
             string symbolId = instrument.Id.ToString();
 
-            Shared.낗널 temp;
+            Shared.QuoteSubscriptionState temp;
             if (!this.subscriptions.TryGetValue(symbolId, out temp))
             {
-                this.subscriptions[symbolId] = temp = new Shared.낗널();
+                this.subscriptions[symbolId] = temp = new Shared.QuoteSubscriptionState();
             }
 
             temp.낒낼냟 = orderBookEvent;
@@ -1005,7 +1005,7 @@ namespace LMAXVendor
                 return;
             }
 
-            DateTime timestamp = new DateTime(Shared.낗냌.낿(orderBookEvent.Timestamp));
+            DateTime timestamp = new DateTime(Shared.VendorToolKit.낿(orderBookEvent.Timestamp));
 
             if (temp.낒낼냧)
             {
@@ -1065,10 +1065,10 @@ namespace LMAXVendor
 
             string symbolId = instrument.Id.ToString();
 
-            Shared.낗널 temp;
+            Shared.QuoteSubscriptionState temp;
             if (!this.subscriptions.TryGetValue(symbolId, out temp))
             {
-                this.subscriptions[symbolId] = temp = new Shared.낗널();
+                this.subscriptions[symbolId] = temp = new Shared.QuoteSubscriptionState();
             }
 
             if (!temp.낒낼냪)
@@ -1076,7 +1076,7 @@ namespace LMAXVendor
                 return;
             }
 
-            DateTime timestamp = new DateTime(Shared.낗냌.낿(orderBookEvent.Timestamp));
+            DateTime timestamp = new DateTime(Shared.VendorToolKit.낿(orderBookEvent.Timestamp));
 
             if (temp.낒낼냪)
             {
@@ -1157,7 +1157,7 @@ namespace LMAXVendor
 
             // History requests are queued on the resolver, keyed by symbol, and this thread waits
             // for the callback in 200 ms steps; cancelling the token ends the wait by throwing.
-            HistoryRequestResolver.Push(new Shared.낗냙 { 낒낼낵 = requestParameters, 낒낼났 = callback }, delay, $"{requestParameters.Symbol}");
+            HistoryRequestResolver.Push(new Shared.QueuedHistoryRequest { 낒낼낵 = requestParameters, 낒낼났 = callback }, delay, $"{requestParameters.Symbol}");
 
             while (!isDone)
             {
@@ -1302,7 +1302,7 @@ namespace LMAXVendor
 
             string orderType = request.OrderTypeId;
 
-            Com.Lmax.Api.TimeInForce timeInForce = Shared.낗냌.낿(request.TimeInForce);
+            Com.Lmax.Api.TimeInForce timeInForce = Shared.VendorToolKit.낿(request.TimeInForce);
             // The broker takes signed quantity, negative for sells, so selling 2 lots is sent as
             // -2.
             decimal quantity = (request.Side == Side.Sell ? -1 : 1) * (decimal)request.Quantity;
@@ -1394,7 +1394,7 @@ namespace LMAXVendor
                 // removes the id.
                 this.close2SLOrders.Add(order.OrderId);
 
-                Shared.낗넂 close2SData;
+                Shared.SlTpOffsets close2SData;
 
                 // Missing offsets leave the data null; the unchanged leg is then sent as null.
                 this.slTpOffsets.TryGetValue(order.OrderId, out close2SData);
@@ -1555,7 +1555,7 @@ namespace LMAXVendor
 
                 this.close2SLOrders.Add(order.OrderId);
 
-                Shared.낗넂 close2SData;
+                Shared.SlTpOffsets close2SData;
 
                 this.slTpOffsets.TryGetValue(order.OrderId, out close2SData);
 
@@ -1659,7 +1659,7 @@ namespace LMAXVendor
 
                 this.close2SLOrders.Add(order.OrderId);
 
-                Shared.낗넂 data;
+                Shared.SlTpOffsets data;
 
                 this.slTpOffsets.TryGetValue(order.OrderId, out data);
 
@@ -1780,11 +1780,11 @@ namespace LMAXVendor
             switch (reportRequestParameters.ReportType.Id)
             {
                 case 1: // PnL 
-                    result = Shared.낗냲.낿(reportRequestParameters, this.instrumentResolver, this.symbols.Values);
+                    result = Shared.ReportBuilders.낿(reportRequestParameters, this.instrumentResolver, this.symbols.Values);
                     break;
                 case 2: // Margin
                     Dictionary<string, Dictionary<double,double>> leverages;
-                    result = Shared.낗냲.낿(
+                    result = Shared.ReportBuilders.낿(
                             reportRequestParameters,
                             this.instrumentResolver,
                             out leverages,
@@ -1792,12 +1792,12 @@ namespace LMAXVendor
                     break;
                 case 3:
                     result = this.lmaxClient.connectionType == LmaxClientConnectionType.NET_AND_FIX
-                                 ? Shared.낗냲.낿(
+                                 ? Shared.ReportBuilders.낿(
                                      reportRequestParameters,
                                      this.lmaxClient,
                                      this.login,
                                      null)
-                                 : Shared.낗냲.낿(
+                                 : Shared.ReportBuilders.낿(
                                      reportRequestParameters,
                                      this.baOrdersWorker,
                                      this.instrumentResolver.PageCultureInfo,
@@ -1806,13 +1806,13 @@ namespace LMAXVendor
                                      null);
                     break;
                 case 98:
-                    result = Shared.낗냲.낿(
+                    result = Shared.ReportBuilders.낿(
                         reportRequestParameters,
                         this.instrumentResolver,
                         this.login);
                     break;
                 case 99:
-                    result = Shared.낗냲.낿(
+                    result = Shared.ReportBuilders.낿(
                         reportRequestParameters,
                         this.lmaxClient,
                         this.baOrdersWorker,
@@ -1914,7 +1914,7 @@ namespace LMAXVendor
 
             // The snapshot is rebuilt on every pass, so after the loop it holds only the entries
             // from the last read, whether or not the quantities ever matched.
-            Dictionary<string, Shared.낗냷> open_positions = new Dictionary<string, Shared.낗냷>();
+            Dictionary<string, Shared.WebPositionRecord> open_positions = new Dictionary<string, Shared.WebPositionRecord>();
 
             int counter = 0;
 
@@ -1924,12 +1924,12 @@ namespace LMAXVendor
 
                 counter++;
 
-                Dictionary<string, Shared.낗냷> openPostion = this.instrumentResolver.낒();
+                Dictionary<string, Shared.WebPositionRecord> openPostion = this.instrumentResolver.낒();
 
                 double currentQnt = 0;
                 open_positions.Clear();
 
-                foreach (KeyValuePair<string, Shared.낗냷> openPos in openPostion.Where(kvp => kvp.Value.Symbol == symbolId))
+                foreach (KeyValuePair<string, Shared.WebPositionRecord> openPos in openPostion.Where(kvp => kvp.Value.Symbol == symbolId))
                 {
                     currentQnt += openPos.Value.Qty;
                     open_positions.Add(openPos.Key, openPos.Value);
@@ -1956,9 +1956,9 @@ namespace LMAXVendor
             
             Dictionary<string, MessageOpenPosition> tempPositions = new Dictionary<string, MessageOpenPosition>();
 
-            foreach (KeyValuePair<string, Shared.낗냷> kvp in open_positions)
+            foreach (KeyValuePair<string, Shared.WebPositionRecord> kvp in open_positions)
             {
-                Shared.낗냷 tempPosItem = kvp.Value;
+                Shared.WebPositionRecord tempPosItem = kvp.Value;
 
                 Order order_bid1 = this.lmaxClient.냶(kvp.Key);
                 
@@ -2007,7 +2007,7 @@ namespace LMAXVendor
                 // position gets sell take-profit and stop-loss orders.
                 Side type = messageOpenPosition.Side == Side.Buy ? Side.Sell : Side.Buy;
 
-                Shared.낗넂 close2SData;
+                Shared.SlTpOffsets close2SData;
                 this.slTpOffsets.TryGetValue(order_bid1.OrderId, out close2SData);
 
                 #region TakeProfit
@@ -2015,14 +2015,14 @@ namespace LMAXVendor
                 // The take-profit order id is derived from the position id, so the same position
                 // always maps to the same synthetic order, and later events update or close that
                 // entry instead of adding a new one.
-                string tpOrderId = Shared.낗냌.낭(messageOpenPosition.PositionId);
+                string tpOrderId = Shared.VendorToolKit.낭(messageOpenPosition.PositionId);
                 if (order_bid1.StopProfitOffset != null)
                 {
                     MessageOpenOrder tpOrder = new MessageOpenOrder(messageOpenPosition.SymbolId)
                     {
                         OrderId = tpOrderId,
                         OrderTypeId = a.w.낕(),
-                        Price = Shared.낗냌.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)(order_bid1.StopProfitOffset.Value)),
+                        Price = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)(order_bid1.StopProfitOffset.Value)),
                         PositionId = messageOpenPosition.PositionId,
                         AccountId = messageOpenPosition.AccountId,
                         Side = type,
@@ -2071,7 +2071,7 @@ namespace LMAXVendor
                             AccountId = messageOpenPosition.AccountId,
                             OrderTypeId = a.w.낕(),
                             Side = type,
-                            Price = Shared.낗냌.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)close2SData.낒낼낦.Value),
+                            Price = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)close2SData.낒낼낦.Value),
                             PositionId = messageOpenPosition.PositionId,
                             TotalQuantity = Math.Abs(messageOpenPosition.Quantity),
                             TimeInForce = TimeInForce.GTC,
@@ -2089,14 +2089,14 @@ namespace LMAXVendor
 
                 // Same derivation as the take-profit id, using a different helper, so stop-loss
                 // and take-profit ids for one position do not collide.
-                string slOrderId = Shared.낗냌.낒(messageOpenPosition.PositionId);
+                string slOrderId = Shared.VendorToolKit.낒(messageOpenPosition.PositionId);
                 if (order_bid1.StopLossOffset != null)
                 {
                     MessageOpenOrder slOrder = new MessageOpenOrder(messageOpenPosition.SymbolId)
                                                     {
                                                         OrderId = slOrderId,
                                                         OrderTypeId = a.w.낢(),
-                                                        TriggerPrice = Shared.낗냌.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)order_bid1.StopLossOffset.Value),
+                                                        TriggerPrice = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)order_bid1.StopLossOffset.Value),
                                                         PositionId = messageOpenPosition.PositionId,
                                                         AccountId = messageOpenPosition.AccountId,
                                                         Side = type,
@@ -2142,7 +2142,7 @@ namespace LMAXVendor
                                                                       AccountId = messageOpenPosition.AccountId,
                                                                       OrderTypeId = a.w.낢(),
                                                                       Side = type,
-                                                                      TriggerPrice = Shared.낗냌.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)close2SData.낒낼낸.Value),
+                                                                      TriggerPrice = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)close2SData.낒낼낸.Value),
                                                                       PositionId = messageOpenPosition.PositionId,
                                                                       TotalQuantity = Math.Abs(messageOpenPosition.Quantity),
                                                                       TimeInForce = TimeInForce.GTC,
@@ -2159,7 +2159,7 @@ namespace LMAXVendor
                 // Stores the offsets seen now, so the next event for this order can tell whether a
                 // stop-loss or take-profit was removed; this step must come after the open and
                 // close checks above, which read the previous value.
-                this.slTpOffsets[order_bid1.OrderId] = new Shared.낗넂(order_bid1.StopLossOffset, order_bid1.StopProfitOffset);
+                this.slTpOffsets[order_bid1.OrderId] = new Shared.SlTpOffsets(order_bid1.StopLossOffset, order_bid1.StopProfitOffset);
 
                 // Releases WaitForModification callers blocked on this order; Place, Modify and
                 // Cancel add the id to the set before they send an SL/TP change.
@@ -2182,19 +2182,19 @@ namespace LMAXVendor
                     if (!tempPositions.ContainsKey(tempPositionPair.Key))
                     {
                         MessageOpenPosition tempPosition = tempPositionPair.Value;
-                        MessageClosePosition cpm = Shared.낗냌.낿(tempPosition);
+                        MessageClosePosition cpm = Shared.VendorToolKit.낿(tempPosition);
                         this.PushMessage(cpm);
 
                         this.closedMarketOrders.Remove(cpm.PositionId);
 
-                        Shared.낗넂 value;
+                        Shared.SlTpOffsets value;
                         if (this.slTpOffsets.TryGetValue(tempPosition.PositionId, out value))
                         {
                             Side type = tempPosition.Side == Side.Buy ? Side.Sell : Side.Buy;
 
                             if (value != null && value.낒낼낦 != null)
                             {
-                                MessageCloseOrder closeMsgTp = new MessageCloseOrder { OrderId = Shared.낗냌.낭(tempPosition.PositionId) };
+                                MessageCloseOrder closeMsgTp = new MessageCloseOrder { OrderId = Shared.VendorToolKit.낭(tempPosition.PositionId) };
 
                                 MessageOpenOrder tpOrder;
                                 this.openOrders.TryRemove(closeMsgTp.OrderId, out tpOrder);
@@ -2209,7 +2209,7 @@ namespace LMAXVendor
                                     TotalQuantity = Math.Abs(tempPosition.Quantity),
                                     TimeInForce = TimeInForce.GTC,
                                     Status = OrderStatus.Cancelled,
-                                    Price = Shared.낗냌.낿(tempPosition.Side, tempPosition.OpenPrice, (double)value.낒낼낦.Value),
+                                    Price = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, (double)value.낒낼낦.Value),
                                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                 };
 
@@ -2218,7 +2218,7 @@ namespace LMAXVendor
                             }
                             if (value != null && value.낒낼낸 != null)
                             {
-                                MessageCloseOrder closeMsgSl = new MessageCloseOrder { OrderId = Shared.낗냌.낒(tempPosition.PositionId) };
+                                MessageCloseOrder closeMsgSl = new MessageCloseOrder { OrderId = Shared.VendorToolKit.낒(tempPosition.PositionId) };
 
                                 MessageOpenOrder slOrder;
                                 this.openOrders.TryRemove(closeMsgSl.OrderId, out slOrder);
@@ -2233,7 +2233,7 @@ namespace LMAXVendor
                                     TotalQuantity = Math.Abs(tempPosition.Quantity),
                                     TimeInForce = TimeInForce.GTC,
                                     Status = OrderStatus.Cancelled,
-                                    TriggerPrice = Shared.낗냌.낿(tempPosition.Side, tempPosition.OpenPrice, -(double)value.낒낼낸.Value),
+                                    TriggerPrice = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, -(double)value.낒낼낸.Value),
                                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                 };
 
@@ -2266,7 +2266,7 @@ namespace LMAXVendor
                 return;                                                // создаст новые или изменит существующие
             }
 
-            string orderTypeId = Shared.낗냌.낿(order.OrderType);
+            string orderTypeId = Shared.VendorToolKit.낿(order.OrderType);
 
             // The first instruction id seen for an order is kept; Modify, Cancel and Place read
             // this map to turn a platform order or position id back into the broker instruction
@@ -2328,7 +2328,7 @@ namespace LMAXVendor
                     Side = type,
                     TotalQuantity = orderQty,
                     FilledQuantity = executedQty,
-                    TimeInForce = Shared.낗냌.낿(order.TimeInForce),
+                    TimeInForce = Shared.VendorToolKit.낿(order.TimeInForce),
                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow,
                     Status = cancelledQty == 0 ? OrderStatus.Filled : OrderStatus.Cancelled
                 };
@@ -2368,7 +2368,7 @@ namespace LMAXVendor
                                                         Side = type,
                                                         TotalQuantity = orderQty - cancelledQty,
                                                         FilledQuantity = executedQty,
-                                                        TimeInForce = Shared.낗냌.낿(order.TimeInForce),
+                                                        TimeInForce = Shared.VendorToolKit.낿(order.TimeInForce),
                                                         LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                                     };
 
@@ -2455,7 +2455,7 @@ namespace LMAXVendor
 
             double executedQty = (double)Math.Abs(execution.Quantity);
 
-            string orderTypeId = Shared.낗냌.낿(execution.Order.OrderType);
+            string orderTypeId = Shared.VendorToolKit.낿(execution.Order.OrderType);
 
             // Executions that cannot be mapped to a platform order type are dropped, except
             // settlement orders, which are reported as market trades.
@@ -2649,7 +2649,7 @@ namespace LMAXVendor
             // Gross PnL is the price difference times quantity times lot size, with the sign
             // flipped for sells: a buy of 2 lots of 100000 from 1.1000 to 1.1010 gives 200.
             decimal PositionPnl = ((decimal)closeP - ((decimal)parameters.OpenPrice)) * (decimal)parameters.Quantity * ((decimal)(isBuy ? 1 : -1)) * (decimal)parameters.Symbol.LotSize;
-            decimal fee = (decimal)Shared.낗냌.낿(instrument, parameters.Quantity, (decimal)(parameters.Quantity * closeP) * instrument.Contract.ContractSize, (decimal)parameters.Quantity);
+            decimal fee = (decimal)Shared.VendorToolKit.낿(instrument, parameters.Quantity, (decimal)(parameters.Quantity * closeP) * instrument.Contract.ContractSize, (decimal)parameters.Quantity);
             fee *= -1;
 
             long leaveMultiplier = 1;
@@ -2741,7 +2741,7 @@ namespace LMAXVendor
 
                     Dictionary<string, Dictionary<double, double>> marginPercents;
 
-                    Shared.낗냲.낿(req, this.instrumentResolver, out marginPercents, true);
+                    Shared.ReportBuilders.낿(req, this.instrumentResolver, out marginPercents, true);
 
                     if (marginPercents != null)
                     {
@@ -2752,7 +2752,7 @@ namespace LMAXVendor
                             {
                                 // Trades with no margin data keep a zero gross PnL and only their
                                 // fee; trades whose symbol is unknown are not pushed.
-                                double grossPnL = Shared.낗냌.낿(marginPercents, t.OrderId, t.Quantity);
+                                double grossPnL = Shared.VendorToolKit.낿(marginPercents, t.OrderId, t.Quantity);
                                 if (grossPnL != 0)
                                 {
                                     t.NetPnl = new PnLItem() { Value = grossPnL + t.Fee.Value, AssetID = symbol.QuotingCurrencyAssetID };

@@ -6,8 +6,8 @@ namespace 낗 {
     internal class PricePair {
         public decimal? FirstPrice;
         public decimal? SecondPrice;
-        public 낗냏 FirstEntry;
-        public 낗냏 SecondEntry;
+        public PricePairEntry FirstEntry;
+        public PricePairEntry SecondEntry;
         public PricePair(decimal? firstPrice, decimal? secondPrice) {
             FirstPrice = firstPrice;
             SecondPrice = secondPrice;
