@@ -1,4 +1,3 @@
-global using 냎넀 = GateIOVendor.GateIO_Private_API_Vendor;
 namespace GateIOVendor
 {
     using System;
@@ -137,7 +136,7 @@ namespace GateIOVendor
 
         /// <summary>The order entry's balance calculator: the part's own (the quoting currency's balance buying a pair, the
         /// product's selling; a contract's account balance in its quoting currency).</summary>
-        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new 냎.GateIOBalanceCalculator(this);
+        protected override IBalanceCalculator CreateBalanceCalculator(Symbol symbol, Account account) => new GateIOBalanceCalculator(this);
 
         private MessageOpenOrder CreateSpotOrder(JObject o) => this.CreateSpotOrder(o.ToObject<GateIOSpotOrderStreamPayloadData>());
 

@@ -1,11 +1,11 @@
 using System.Linq;
 using TradingPlatform.BusinessLayer;
 
-namespace 냎
+namespace GateIOVendor
 {
     internal class GateIOBalanceCalculator : CryptoBalanceCalculator
     {
-        private readonly 냎넀 vendor;
+        private readonly GateIO_Private_API_Vendor vendor;
         private bool isCrypto;
         private CryptoAssetBalances currentBalance;
         private CryptoAccount currentCryptoAccount;
@@ -95,7 +95,7 @@ namespace 냎
 
         protected string BalanceCurrency => CurrentSymbol?.QuotingCurrency?.Id;
 
-        public GateIOBalanceCalculator(냎넀 s)
+        public GateIOBalanceCalculator(GateIO_Private_API_Vendor s)
         {
             vendor = s;
         }
