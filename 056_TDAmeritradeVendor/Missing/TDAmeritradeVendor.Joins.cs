@@ -19,7 +19,6 @@ namespace TDAmeritradeVendor
         // --- one field, several names ---
         private string username => _accessToken;
         private string Host => _accessToken;
-        private string 낯낻 => _accessToken;
         private WebSocket _socket => _webSocket;
         private UserPrincipal _principal => _userPrincipal;
         private ConcurrentDictionary<long, ResponseWaiter<List<IHistoryItem>>> _histories => _respWaiters;
@@ -28,11 +27,8 @@ namespace TDAmeritradeVendor
         private ConcurrentDictionary<string, AmeritradeInstrument> _symbols => _symbolInfoProvider;
         private ConcurrentDictionary<string, Quote> quotes => _symbolProvider;
         private ConcurrentDictionary<string, Quote> _quotes => _symbolProvider;
-        private ConcurrentDictionary<string, Quote> 낯낔 => _symbolProvider;
         private ConcurrentDictionary<string, HashSet<string>> _services => _exchangeSymbols;
-        private ConcurrentDictionary<string, HashSet<string>> 낯냠 => _exchangeSymbols;
         private ConcurrentDictionary<string, double> openPositionsQuantityDictionary => _rowCounter;
-        private ConcurrentDictionary<string, double> 낯넊 => _rowCounter;
         private string[] ExchangeContainment => _exchangeName;
         private HashSet<string> SessionKeys => _futureSessions;
 
@@ -41,12 +37,6 @@ namespace TDAmeritradeVendor
         {
             get => _loginResponse;
             set => _loginResponse = value;
-        }
-
-        private bool 낯냒
-        {
-            get => _connectionLost;
-            set => _connectionLost = value;
         }
 
         private readonly HashSet<string> skippedOrders = new();
@@ -225,15 +215,5 @@ namespace TDAmeritradeVendor.RestApi
     {
         internal static CandleList GetChart(string symbol, string periodType, string frequencyType, int frequency, long startDate, long endDate, string token, CancellationToken cancellationToken)
             => AmeritradeRestClient.GetPriceHistory(symbol, periodType, frequencyType, frequency, startDate, endDate, token, cancellationToken);
-    }
-}
-
-namespace 낤
-{
-    /// <summary>The REST client's accounts call under the obfuscated name the positions poller calls it by.</summary>
-    internal static class 낤냵
-    {
-        internal static global::TDAmeritradeVendor.RestApi.SecuritiesAccount[] 낒(string token, string fields, CancellationToken cancellationToken)
-            => global::TDAmeritradeVendor.AmeritradeRestClient.GetAccounts(token, fields, cancellationToken);
     }
 }

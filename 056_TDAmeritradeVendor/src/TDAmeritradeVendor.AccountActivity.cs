@@ -172,7 +172,7 @@ namespace TDAmeritradeVendor
      // Only this exact exception text sets the flag. Any other error is only logged and the loop
      // retries after the delay.
      if (e.Message == a.k.낒냺())
-      낯냒 = true;
+      _connectionLost = true;
 
     }
 #pragma warning restore CA1031 // Следует перехватывать только определенные типы исключений
@@ -192,7 +192,7 @@ namespace TDAmeritradeVendor
    {
     try
     {
-     var accounts = global::낤.낤냵.낒(낯낻, a.k.낒냱(), token);
+     var accounts = global::TDAmeritradeVendor.AmeritradeRestClient.GetAccounts(_accessToken, a.k.낒냱(), token);
 
      for (int i = 0; i < accounts.Length; i++)
      {
@@ -203,9 +203,9 @@ namespace TDAmeritradeVendor
 
       if (item.Account.positions == null)
 
-       foreach (var positionId in 낯넊.Keys.Where(key => key.EndsWith(a.k.낒넑() + item.Account.accountId)).ToArray())
+       foreach (var positionId in _rowCounter.Keys.Where(key => key.EndsWith(a.k.낒넑() + item.Account.accountId)).ToArray())
        {
-        낯넊.TryRemove(positionId, out _);
+        _rowCounter.TryRemove(positionId, out _);
 
         PushMessage(new MessageClosePosition() { PositionId = positionId });
        }
@@ -224,7 +224,7 @@ namespace TDAmeritradeVendor
 
        // Only a change in net quantity is pushed. A repeat poll with the same quantity sends
        // nothing.
-       if (낯넊.TryGetValue(positionId, out var knownQuantity))
+       if (_rowCounter.TryGetValue(positionId, out var knownQuantity))
        {
         if (knownQuantity != quantity)
         {
@@ -241,12 +241,12 @@ namespace TDAmeritradeVendor
            Side = quantity > 0 ? Side.Buy : Side.Sell
           });
 
-          낯넊[positionId] = quantity;
+          _rowCounter[positionId] = quantity;
          }
          else
          {
           PushMessage(new MessageClosePosition() { PositionId = positionId });
-          낯넊.TryRemove(positionId, out _);
+          _rowCounter.TryRemove(positionId, out _);
          }
         }
        }
@@ -264,7 +264,7 @@ namespace TDAmeritradeVendor
           Side = quantity > 0 ? Side.Buy : Side.Sell
          });
 
-         낯넊[positionId] = quantity;
+         _rowCounter[positionId] = quantity;
         }
        }
       }
@@ -277,7 +277,7 @@ namespace TDAmeritradeVendor
 
      // Same flag rule as in PollAccounts.
      if (e.Message == a.k.낒냺())
-      낯냒 = true;
+      _connectionLost = true;
     }
 #pragma warning restore CA1031 // Следует перехватывать только определенные типы исключений
 

@@ -12,14 +12,14 @@ namespace TDAmeritradeVendor
 	{
 		/// <summary>
 		/// Converts one streamed record of service r into a Quote and a DayBar. Records are ignored
-		/// if the service has no subscription set in 낯냠 or the key is not in that set. Any
+		/// if the service has no subscription set in _exchangeSymbols or the key is not in that set. Any
 		/// exception is logged and the message is dropped, which keeps the stream handler running.
 		/// </summary>
 		private void UpdateQuote(JToken q, string r)
 		{
 			try
 			{
-				if (!낯냠.TryGetValue(r, out HashSet<string>? s))
+				if (!_exchangeSymbols.TryGetValue(r, out HashSet<string>? s))
 				{
 					return;
 				}
@@ -32,7 +32,7 @@ namespace TDAmeritradeVendor
 				{
 					return;
 				}
-				낯낔.TryGetValue(t, out Quote? u);
+				_symbolProvider.TryGetValue(t, out Quote? u);
 				// Each side falls back to the last cached quote for this symbol, then to NaN, so a
 				// message carrying only some fields still yields a full quote. Example: a message
 				// with only the ask price keeps the cached bid, bid size and ask size.
@@ -47,7 +47,7 @@ namespace TDAmeritradeVendor
 				}
 				// The cache is updated even when the quote is not pushed, so the next partial
 				// message merges against the newest values.
-				낯낔[t] = z;
+				_symbolProvider[t] = z;
 				DayBar aa = new DayBar(t, Core.Instance.TimeUtils.DateTimeUtcNow)
 				{
 					Open = q[Fields.OpenPrice()]?.Value<double>() ?? double.NaN,
@@ -96,7 +96,7 @@ namespace TDAmeritradeVendor
 		{
 			try
 			{
-				if (!낯냠.TryGetValue(Fields.OptionService(), out HashSet<string>? s))
+				if (!_exchangeSymbols.TryGetValue(Fields.OptionService(), out HashSet<string>? s))
 				{
 					return;
 				}
@@ -109,7 +109,7 @@ namespace TDAmeritradeVendor
 				{
 					return;
 				}
-				낯낔.TryGetValue(t, out Quote? u);
+				_symbolProvider.TryGetValue(t, out Quote? u);
 				// The missing-field fallback works the same way as in UpdateQuote: first the
 				// cached quote for this key, then NaN.
 				double v = q[Fields.LastPrice()]?.Value<double>() ?? u?.Ask ?? double.NaN;
@@ -118,7 +118,7 @@ namespace TDAmeritradeVendor
 				double y = q[Fields.OptionBidSize()]?.Value<long>() ?? u?.BidSize ?? double.NaN;
 				Quote z;
 				base.PushMessage(z = new Quote(t, x, y, v, w, Core.Instance.TimeUtils.DateTimeUtcNow));
-				낯낔[t] = z;
+				_symbolProvider[t] = z;
 				DayBar aa = new DayBar(t, Core.Instance.TimeUtils.DateTimeUtcNow)
 				{
 					Open = q[Fields.OptionOpenPrice()]?.Value<double>() ?? double.NaN,
@@ -146,7 +146,7 @@ namespace TDAmeritradeVendor
 		{
 			try
 			{
-				if (!낯냠.TryGetValue(r, out HashSet<string>? s))
+				if (!_exchangeSymbols.TryGetValue(r, out HashSet<string>? s))
 				{
 					return;
 				}
@@ -193,7 +193,7 @@ namespace TDAmeritradeVendor
 			{
 				string? symbol = null;
 				DateTime time = default(DateTime);
-				if (!낯냠.TryGetValue(r, out HashSet<string>? s))
+				if (!_exchangeSymbols.TryGetValue(r, out HashSet<string>? s))
 				{
 					return;
 				}
@@ -410,7 +410,7 @@ namespace TDAmeritradeVendor
 		{
 			// Runs synchronously on the caller's thread, and the token is passed straight to the
 			// request.
-			RestApi.Transaction[] array = TDAmeritradeApi.GetAccountTransactions(accountId, startDate, endDate, 낯낻, token);
+			RestApi.Transaction[] array = TDAmeritradeApi.GetAccountTransactions(accountId, startDate, endDate, _accessToken, token);
 			Report report = new Report();
 			// The column order must match the AddCell order in the loop below, because cells are
 			// positional.
