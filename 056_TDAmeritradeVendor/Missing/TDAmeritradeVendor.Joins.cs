@@ -32,7 +32,7 @@ namespace TDAmeritradeVendor
         private string[] ExchangeContainment => _exchangeName;
         private HashSet<string> SessionKeys => _futureSessions;
 
-        // .9's handler keeps the content of the command's reply it waits for; Connect waits for the login reply.
+        // StreamerMessages' handler keeps the content of the command's reply it waits for; Connect waits for the login reply.
         private ResponceContent _callResponce
         {
             get => _loginResponse;
@@ -96,15 +96,15 @@ namespace TDAmeritradeVendor
             lock (found) return found.Count - before;
         }
 
-        // --- streamer services and fields (the names the .7 handlers read) ---
-        // .8's OptionQuoteFields, OptionChainFields and QuoteDestination do the same for .8's generation: keyed by its
-        // hidden service names, they give its hidden field keys and book destinations (markers), which neither .7's
-        // handlers (plain keys "BID", "ASK"…) nor .9's dispatch (plain service names) read; so these stay.
+        // --- streamer services and fields (the names the HistoryAndSubscriptions handlers read) ---
+        // QuotesAndReports' OptionQuoteFields, OptionChainFields and QuoteDestination do the same for QuotesAndReports' generation: keyed by its
+        // hidden service names, they give its hidden field keys and book destinations (markers), which neither HistoryAndSubscriptions'
+        // handlers (plain keys "BID", "ASK"…) nor StreamerMessages' dispatch (plain service names) read; so these stay.
         private static string GetLevelsService(string assetType) => assetType == Constants.AssetTypeFuture ? LEVELONE_FUTURES_SERVICE : QUOTE_SERVICE;
         private static string[] GetLevelsFields(string assetType) => ["symbol", "BID", "ASK", "BID_SIZE", "ASK_SIZE"];
         private static string[] GetLastFields(string assetType) => ["OPEN_PRICE", "HIGH_PRICE", "LOW_PRICE", "CLOSE_PRICE"];
         private static Func<string, string> SortFields() => f => f == "symbol" ? string.Empty : f;
-        // Last: time and sales, which .9's handler hands to UpdateLast; Level2: the book, handed to UpdateDOM.
+        // Last: time and sales, which StreamerMessages' handler hands to UpdateLast; Level2: the book, handed to UpdateDOM.
         private static string GetBooksService(string assetType) => assetType == Constants.AssetTypeFuture ? TIMESALE_FUTURES_SERVICE : TIMESALE_EQUITY_SERVICE;
         private static string GetQuotesService(AmeritradeInstrument instrument) =>
             instrument.exchange == "NASDAQ" ? NASDAQ_BOOK_SERVICE : instrument.assetType == Constants.AssetTypeFuture ? FUTURES_BOOK_SERVICE : LISTED_BOOK_SERVICE;
@@ -134,7 +134,7 @@ namespace TDAmeritradeVendor
             Volume = c["volume"]?.Value<double>() ?? 0
         };
 
-        // --- the background loops OnConnected starts (the streamer socket's error and close handlers are .8's) ---
+        // --- the background loops OnConnected starts (the streamer socket's error and close handlers are QuotesAndReports') ---
 
         /// <summary>Nothing is queued: the streamer socket's messages are handled as they arrive (WebSocket4Net_MessageReceived).</summary>
         private Task ProcessIncomingMessages(CancellationToken token) => Task.CompletedTask;

@@ -1,8 +1,8 @@
 // Written for 056 from their use in TDAmeritradeVendor.StreamerMessages.cs (the streamer socket's message handler): the streamer's
 // service and command names it switches on, the parsers it hands each entry to, and the server time shift it keeps.
-// The names are the streamer's own, as the vendor's .7 file sends them ("LEVELONE_QUOTES", "SUBS", "GET",
+// The names are the streamer's own, as the vendor's HistoryAndSubscriptions file sends them ("LEVELONE_QUOTES", "SUBS", "GET",
 // "CHART_HISTORY_FUTURES"); account activity is the service Connect subscribes (a hidden string, a marker), and the
-// reply .9 keeps is the login's (its command a hidden string too).
+// reply StreamerMessages keeps is the login's (its command a hidden string too).
 using Newtonsoft.Json.Linq;
 using TDAmeritradeVendor.Properties;
 
