@@ -1,5 +1,5 @@
-// The hidden-name classes that src/MelviRio/MelviRio.cs calls through aliases (FeedAuthManager, FeedLoginResult,
-// FeedConnectionType, FeedDataVendor, FeedTradingAccessor, FeedTradingVendor, AssemblyResolver,
+// The classes that src/MelviRio/MelviRio.cs calls (FeedAuthManager, FeedLoginResult, FeedConnectionType,
+// FeedDataVendor, FeedTradingAccessor, FeedTradingVendor, and through aliases the guards AssemblyResolver and
 // AuthenticodeValidator); they are absent, and are joined here to the part's own classes: the login (Authorization),
 // the dxFeed data vendor (MelviRioDataVendor.cs), the wire client (WSSClient), the trading vendor (ProtoApi.ProtoVendor) and
 // the integrity guards (PluginIntegrity).
@@ -8,16 +8,16 @@ using MelviRio;
 
 namespace 낗
 {
-    internal enum 낗넆
+    internal enum FeedConnectionType
     {
         Demo,
         Live,
     }
 
     /// <summary>The login result: the login reply and whether it gave a token.</summary>
-    internal class 낗냽
+    internal class FeedLoginResult
     {
-        public 낗냽(AuthInfo authInfo) => this.AuthInfo = authInfo;
+        public FeedLoginResult(AuthInfo authInfo) => this.AuthInfo = authInfo;
 
         public AuthInfo AuthInfo { get; }
 
@@ -25,14 +25,14 @@ namespace 낗
 
         public string Message => this.AuthInfo?.Message;
 
-        internal static Environments ToEnvironment(낗넆 type) => type == 낗넆.Demo ? Environments.demo : Environments.live;
+        internal static Environments ToEnvironment(FeedConnectionType type) => type == FeedConnectionType.Demo ? Environments.demo : Environments.live;
     }
 
     /// <summary>Logs in through the part's Authorization.</summary>
-    internal class 낗냦
+    internal class FeedAuthManager
     {
-        public 낗냽 낿(string user, string password, 낗넆 type, CancellationToken token)
-            => new(new Authorization().Get(user, password, 낗냽.ToEnvironment(type), token));
+        public FeedLoginResult 낿(string user, string password, FeedConnectionType type, CancellationToken token)
+            => new(new Authorization().Get(user, password, FeedLoginResult.ToEnvironment(type), token));
     }
 
     /// <summary>The assembly guard: the file must carry a valid signature (PluginIntegrity.SignatureCheck).</summary>
@@ -48,22 +48,22 @@ namespace 낗
     }
 
     /// <summary>The dxFeed data vendor of a login (MelviRioDataVendor.cs).</summary>
-    internal class 낗냥 : MelviRioDataVendor, TradingPlatform.BusinessLayer.Integration.IHistoryVendor,
+    internal class FeedDataVendor : MelviRioDataVendor, TradingPlatform.BusinessLayer.Integration.IHistoryVendor,
         TradingPlatform.BusinessLayer.Integration.IQuoteVendor, TradingPlatform.BusinessLayer.Integration.ISymbolVendor,
         TradingPlatform.BusinessLayer.Integration.IVolumeAnalysisVendor
     {
         /// <summary>The sub-vendor's key in the connection.</summary>
         public string Key { get; set; }
 
-        public 낗냥(낗냽 login, 낗넆 type) : base(login.AuthInfo, 낗냽.ToEnvironment(type))
+        public FeedDataVendor(FeedLoginResult login, FeedConnectionType type) : base(login.AuthInfo, FeedLoginResult.ToEnvironment(type))
         {
         }
     }
 
     /// <summary>The wire client of a login: the trading socket address and token from the login reply.</summary>
-    internal class 낗낼
+    internal class FeedTradingAccessor
     {
-        public 낗낼(낗냽 login, string environment, bool isTraceLogsEnabled)
+        public FeedTradingAccessor(FeedLoginResult login, string environment, bool isTraceLogsEnabled)
         {
             this.Client = new WSSClient(new Config { Wss = login.AuthInfo.Wss, Token = login.AuthInfo.Token }, environment, isTraceLogsEnabled);
         }
@@ -77,21 +77,21 @@ namespace 낗
     /// <summary>
     /// The trading vendor MelviRio.cs registers: the part's ProtoApi.ProtoVendor over the login's wire client.
     /// </summary>
-    internal class 낗냔 : MelviRio.ProtoApi.ProtoVendor, TradingPlatform.BusinessLayer.Integration.ITradingVendor
+    internal class FeedTradingVendor : MelviRio.ProtoApi.ProtoVendor, TradingPlatform.BusinessLayer.Integration.ITradingVendor
     {
         /// <summary>The sub-vendor's key in the connection.</summary>
         public string Key { get; set; }
 
-        public 낗냔(낗낼 accessor, 낗냥 dataVendor)
+        public FeedTradingVendor(FeedTradingAccessor accessor, FeedDataVendor dataVendor)
             : base(new ProtoClient(accessor.Client), new NordetiaClient(accessor.Client))
         {
             this.Accessor = accessor;
             this.DataVendor = dataVendor;
         }
 
-        public 낗낼 Accessor { get; }
+        public FeedTradingAccessor Accessor { get; }
 
-        public 낗냥 DataVendor { get; }
+        public FeedDataVendor DataVendor { get; }
 
         /// <summary>Use the dxFeed naming of plain stock symbols.</summary>
         public bool 낒넉냘 { get; set; }

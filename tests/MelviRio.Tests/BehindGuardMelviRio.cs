@@ -5,8 +5,8 @@ namespace MelviRio.Tests;
 
 /// <summary>
 /// The part's trading side behind MelviRio's integrity guard, as MelviRio.Connect builds it after the guard: the login
-/// (낗냦, pointed at the stub by SettingsNames.AuthUrl), the wire client of the login (낗낼) and the trading vendor
-/// registered for it (낗냔, the part's ProtoVendor); the core's calls are forwarded to it. The symbol list, which the
+/// (FeedAuthManager, pointed at the stub by SettingsNames.AuthUrl), the wire client of the login (FeedTradingAccessor) and the trading vendor
+/// registered for it (FeedTradingVendor, the part's ProtoVendor); the core's calls are forwarded to it. The symbol list, which the
 /// part takes from 070's dxFeed vendor (stopped at its own guard), is one futures symbol given here.
 /// </summary>
 public sealed class BehindGuardMelviRio : Vendor
@@ -16,7 +16,7 @@ public sealed class BehindGuardMelviRio : Vendor
     public const string USER = "User";
     public const string PASSWORD = "Password";
 
-    private 낗.낗냔 vendor;
+    private 낗.FeedTradingVendor vendor;
 
     public static VendorMetaData GetVendorMetaData() => new()
     {
@@ -36,10 +36,10 @@ public sealed class BehindGuardMelviRio : Vendor
     public override ConnectionResult Connect(ConnectRequestParameters parameters)
     {
         var settings = parameters.ConnectionSettings;
-        var login = new 낗.낗냦().낿(settings.GetValue<string>(new[] { USER }), settings.GetValue<string>(new[] { PASSWORD }), 낗.낗넆.Demo, parameters.CancellationToken);
+        var login = new 낗.FeedAuthManager().낿(settings.GetValue<string>(new[] { USER }), settings.GetValue<string>(new[] { PASSWORD }), 낗.FeedConnectionType.Demo, parameters.CancellationToken);
         if (!login.IsSuccess)
             return ConnectionResult.CreateFail(login.Message);
-        vendor = new 낗.낗냔(new 낗.낗낼(login, "test", false), null);
+        vendor = new 낗.FeedTradingVendor(new 낗.FeedTradingAccessor(login, "test", false), null);
         vendor.NewMessage += OnInnerMessage;
         return vendor.Connect(parameters);
     }
@@ -80,7 +80,7 @@ public sealed class BehindGuardMelviRio : Vendor
 }
 
 /// <summary>
-/// The part's market-data side behind 070's integrity guard: MelviRio's login (낗냦, pointed at the stub by
+/// The part's market-data side behind 070's integrity guard: MelviRio's login (FeedAuthManager, pointed at the stub by
 /// SettingsNames.AuthUrl), then what MelviRioDataVendor does with its token after that guard: the
 /// same token-path settings (the login's token, its allowed exchanges, the environment) given to 070's
 /// DxFeedRealVendor, whose messages it re-raises and to which it forwards the core's calls.
@@ -109,7 +109,7 @@ public sealed class BehindGuardMelviRioData : Vendor
     public override ConnectionResult Connect(ConnectRequestParameters parameters)
     {
         var settings = parameters.ConnectionSettings;
-        var login = new 낗.낗냦().낿(settings.GetValue<string>(new[] { BehindGuardMelviRio.USER }), settings.GetValue<string>(new[] { BehindGuardMelviRio.PASSWORD }), 낗.낗넆.Demo, parameters.CancellationToken);
+        var login = new 낗.FeedAuthManager().낿(settings.GetValue<string>(new[] { BehindGuardMelviRio.USER }), settings.GetValue<string>(new[] { BehindGuardMelviRio.PASSWORD }), 낗.FeedConnectionType.Demo, parameters.CancellationToken);
         if (!login.IsSuccess)
             return ConnectionResult.CreateFail(login.Message);
         var feedSettings = new List<SettingItem>

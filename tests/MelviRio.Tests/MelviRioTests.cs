@@ -45,7 +45,7 @@ public class MelviRioTests : IDisposable
 
         Assert.Equal("Invalid login or password", auth.Message);
         Assert.Null(auth.Token);
-        Assert.False(new 낗.낗냽(auth).IsSuccess);
+        Assert.False(new 낗.FeedLoginResult(auth).IsSuccess);
     }
 
     [Fact]
