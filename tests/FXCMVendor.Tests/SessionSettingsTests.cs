@@ -17,8 +17,8 @@ public sealed class SessionSettingsTests
         using var session = O2GTransport.createSession();
         session.login("demo", "secret", "http://127.0.0.1/", "Demo");
 
-        var settings = 냎.SessionSettings.낿(session);
-        Assert.Equal("USD", settings.낿("ASSET_ID", string.Empty));
-        Assert.Equal((500, 0, 300), (settings.낿("TICKS_COUNT_1", 300), settings.낿("ASSET_DIGITS", 0), settings.낿("DOWNLOADING_STEP_DAY", 300)));
+        var settings = 냎.SessionSettings.Create(session);
+        Assert.Equal("USD", settings.GetProperty("ASSET_ID", string.Empty));
+        Assert.Equal((500, 0, 300), (settings.GetProperty("TICKS_COUNT_1", 300), settings.GetProperty("ASSET_DIGITS", 0), settings.GetProperty("DOWNLOADING_STEP_DAY", 300)));
     }
 }

@@ -169,7 +169,7 @@ namespace FXCMVendor
             {
                 return ConnectionResult.CreateFail(loc._(("Failed to get login rules."), null, "Connect"));
             }
-            settings = 냎.SessionSettings.낿(session);
+            settings = 냎.SessionSettings.Create(session);
             ping = new Ping();
             return ConnectionResult.CreateSuccess(string.Empty);
         }
@@ -245,7 +245,7 @@ namespace FXCMVendor
         {
             // The default asset named by the ASSET_ID setting is pushed first, so account balances
             // can refer to it.
-            MakeAsset(settings.낿(("ASSET_ID"), string.Empty));
+            MakeAsset(settings.GetProperty(("ASSET_ID"), string.Empty));
             O2GResponse response;
             // When the broker sends the Accounts table with login, the response cached in the
             // login rules is used. Otherwise a refresh request is sent and the call blocks until
@@ -322,7 +322,7 @@ namespace FXCMVendor
             {
                 AccountId = account.AccountID,
                 AccountName = account.AccountName,
-                AssetId = settings.낿(("ASSET_ID"), string.Empty),
+                AssetId = settings.GetProperty(("ASSET_ID"), string.Empty),
                 Balance = account.Balance,
                 NettingType = account.MaintenanceType switch
                 {
@@ -791,8 +791,8 @@ namespace FXCMVendor
                 },
                 AllowedHistoryTypesHistoryAggregationTick = new HistoryType[] { HistoryType.BidAsk },
                 DownloadingStep_Tick = TimeSpan.FromHours(1),
-                DownloadingStep_Minute = TimeSpan.FromMinutes(settings.낿(("DOWNLOADING_STEP_MINUTE"), 300)),
-                DownloadingStep_Day = TimeSpan.FromDays(settings.낿(("DOWNLOADING_STEP_DAY"), 300)),
+                DownloadingStep_Minute = TimeSpan.FromMinutes(settings.GetProperty(("DOWNLOADING_STEP_MINUTE"), 300)),
+                DownloadingStep_Day = TimeSpan.FromDays(settings.GetProperty(("DOWNLOADING_STEP_DAY"), 300)),
             };
             return historyMetadata;
         }
@@ -834,7 +834,7 @@ namespace FXCMVendor
                     }
                     // The number of ticks per request is looked up first by the numeric unit and
                     // then by the timeframe ID, falling back to 300.
-                    var count = settings.낿($"TICKS_COUNT_{(int)tickTimeframe.Unit}", settings.낿("TICKS_COUNT_" + tickTimeframe.ID, 300));
+                    var count = settings.GetProperty($"TICKS_COUNT_{(int)tickTimeframe.Unit}", settings.GetProperty("TICKS_COUNT_" + tickTimeframe.ID, 300));
                     var toTime = requestParameters.ToTime;
                     // The first request starts one second before the requested start, so ticks
                     // right on the boundary are inside the window. Any that fall before FromTime
@@ -951,7 +951,7 @@ namespace FXCMVendor
                     }
                     // The bar count per request comes from the same per-unit and per-timeframe
                     // keys as in the tick branch, with 300 when neither is set.
-                    var count = settings.낿($"TICKS_COUNT_{(int)timeframe.Unit}", settings.낿("TICKS_COUNT_" + timeframe.ID, 300));
+                    var count = settings.GetProperty($"TICKS_COUNT_{(int)timeframe.Unit}", settings.GetProperty("TICKS_COUNT_" + timeframe.ID, 300));
                     // The range is cut into spans that each hold at most count bars of this
                     // period. For example, with count 300 on a 1-minute period, each span is 300
                     // minutes long and is fetched as its own snapshot request.
@@ -1273,7 +1273,7 @@ namespace FXCMVendor
             // when the fee asset equals the quoting asset, so the sum never mixes currencies.
             if (!string.IsNullOrEmpty(parameters.PositionId) && trades.TryGetValue(parameters.PositionId, out var position))
             {
-                pnL.Fee = new PnLItem { Value = position.Commission, AssetID = settings.낿(("ASSET_ID"), string.Empty) };
+                pnL.Fee = new PnLItem { Value = position.Commission, AssetID = settings.GetProperty(("ASSET_ID"), string.Empty) };
                 if (pnL.Fee.AssetID == pnL.GrossPnL.AssetID)
                 {
                     // Commission is added as reported, so a charge booked as −2 on a gross of 10
@@ -1553,9 +1553,9 @@ namespace FXCMVendor
                         DateTime = trade.CloseTime,
                         Comment = trade.CloseOrderRequestTXT,
                         PositionImpactType = PositionImpactType.Close,
-                        GrossPnl = new PnLItem() { Value = trade.GrossPL, AssetID = settings.낿(("ASSET_ID"), string.Empty) },
-                        Fee = new PnLItem() { Value = trade.Commission, AssetID = settings.낿(("ASSET_ID"), string.Empty) },
-                        NetPnl = new PnLItem() { Value = trade.GrossPL + trade.Commission, AssetID = settings.낿(("ASSET_ID"), string.Empty) },
+                        GrossPnl = new PnLItem() { Value = trade.GrossPL, AssetID = settings.GetProperty(("ASSET_ID"), string.Empty) },
+                        Fee = new PnLItem() { Value = trade.Commission, AssetID = settings.GetProperty(("ASSET_ID"), string.Empty) },
+                        NetPnl = new PnLItem() { Value = trade.GrossPL + trade.Commission, AssetID = settings.GetProperty(("ASSET_ID"), string.Empty) },
                     });
                 }
             }
@@ -1572,7 +1572,7 @@ namespace FXCMVendor
             }
             // The asset's minimum change is 10 to the power of minus the digits setting. With the
             // default of 0 this is 1. For example, 2 digits give 0.01.
-            var count = settings.낿(("ASSET_DIGITS"), 0);
+            var count = settings.GetProperty(("ASSET_DIGITS"), 0);
             var messageAsset = new MessageAsset() { Id = assetId, Name = assetId, MinimumChange = Math.Pow(10, -count) };
             PushMessage(messageAsset);
         }
