@@ -54,7 +54,7 @@ namespace AlpacaVendor.Broker
 
         protected ConcurrentDictionary<string, MessageOpenOrder> openOrders;
 
-        protected ConcurrentDictionary<string, 낒냟> openPositions;
+        protected ConcurrentDictionary<string, AlpacaVendor.Internal.PositionSnapshot> openPositions;
 
         protected ActionBufferedProcessor actionProcessor;
         #endregion Protected Fields
@@ -122,7 +122,7 @@ namespace AlpacaVendor.Broker
             optionContractsByUnderlier = new Dictionary<string, List<IOptionContract>>();
             optionContractsById = new Dictionary<string, IOptionContract>();
             openOrders = new ConcurrentDictionary<string, MessageOpenOrder>();
-            openPositions = new ConcurrentDictionary<string, 낒냟>();
+            openPositions = new ConcurrentDictionary<string, AlpacaVendor.Internal.PositionSnapshot>();
             cancellationTokenSource = new CancellationTokenSource();
             actionProcessor = new ActionBufferedProcessor();
             messageAssets = new()
@@ -1328,7 +1328,7 @@ namespace AlpacaVendor.Broker
                 // trade-update path at once so the order appears before the socket event.
                 if (response is not null and { OrderStatus: Alpaca.Markets.OrderStatus.PendingNew or Alpaca.Markets.OrderStatus.New or Alpaca.Markets.OrderStatus.Accepted })
                 {
-                    this.ProcessTradeUpdate(new 낒넑
+                    this.ProcessTradeUpdate(new AlpacaVendor.Internal.TradeUpdateModel
                     {
                         Event = TradeEvent.New,
                         Order = response,
@@ -2388,7 +2388,7 @@ namespace AlpacaVendor.Broker
         /// Opens the position with the time stored when it was first seen; default means no open
         /// time is set.
         /// </summary>
-        internal MessageOpenPosition CreateOpenPosition(string id, 낒냟 position) => this.CreateOpenPosition(id, position.BasePosition, position.CreateAt);
+        internal MessageOpenPosition CreateOpenPosition(string id, AlpacaVendor.Internal.PositionSnapshot position) => this.CreateOpenPosition(id, position.BasePosition, position.CreateAt);
 
         private (Level2Quote, Level2Quote) CreateLevel2Quotes(IAsset asset, IQuote quote) =>
             new(new Level2Quote(QuotePriceType.Ask, asset.AssetId.ToString(), a.g.낒냕(), (double)quote.AskPrice, (double)quote.AskSize, quote.TimestampUtc),
