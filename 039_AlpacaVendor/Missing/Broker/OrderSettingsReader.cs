@@ -4,13 +4,13 @@ using TradingPlatform.BusinessLayer;
 namespace AlpacaVendor.Broker
 {
     /// <summary>
-    /// AlpacaBroker's readers of the order settings under their obfuscated name: the part's SettingItemListExtensions
-    /// (낒: the flag setting, 낿: the string setting).
+    /// AlpacaBroker's readers of the order settings: the part's SettingItemListExtensions
+    /// (the flag setting and the string setting).
     /// </summary>
     internal static class OrderSettingsReader
     {
-        public static bool 낒(IList<SettingItem> settings) => settings.GetFlagSetting();
+        public static bool GetFlagSetting(IList<SettingItem> settings) => settings.GetFlagSetting();
 
-        public static string 낿(IList<SettingItem> settings) => settings.GetStringSetting();
+        public static string GetStringSetting(IList<SettingItem> settings) => settings.GetStringSetting();
     }
 }

@@ -1291,8 +1291,8 @@ namespace AlpacaVendor.Broker
                     ? (decimal)parameters.TriggerPrice
                     : null;
 
-            bool? extendedHours = parameters.AdditionalParameters != null ? OrderSettingsReader.낒(parameters.AdditionalParameters) : null;
-            var clientOrderId = parameters.AdditionalParameters != null ? OrderSettingsReader.낿(parameters.AdditionalParameters) : null;
+            bool? extendedHours = parameters.AdditionalParameters != null ? OrderSettingsReader.GetFlagSetting(parameters.AdditionalParameters) : null;
+            var clientOrderId = parameters.AdditionalParameters != null ? OrderSettingsReader.GetStringSetting(parameters.AdditionalParameters) : null;
 
             var orderClass = OrderClass.Simple;
 
@@ -1311,7 +1311,7 @@ namespace AlpacaVendor.Broker
             try
             {
                 var newOrderRequest =
-                    new NewOrderRequest(parameters.Symbol.Name, OrderQuantity.Fractional((decimal)parameters.Quantity), AlpacaBrokerConversions.낿(parameters.Side), AlpacaBrokerConversions.낿(parameters.OrderTypeId), AlpacaBrokerConversions.낿(parameters.TimeInForce))
+                    new NewOrderRequest(parameters.Symbol.Name, OrderQuantity.Fractional((decimal)parameters.Quantity), AlpacaBrokerConversions.Convert(parameters.Side), AlpacaBrokerConversions.Convert(parameters.OrderTypeId), AlpacaBrokerConversions.Convert(parameters.TimeInForce))
                     {
                         LimitPrice = price,
                         StopPrice = stopPrice,
@@ -1405,7 +1405,7 @@ namespace AlpacaVendor.Broker
                     ? (double?)parameters.TriggerPrice
                     : null;
 
-                var comment = parameters.AdditionalParameters != null ? OrderSettingsReader.낿(parameters.AdditionalParameters) : null;
+                var comment = parameters.AdditionalParameters != null ? OrderSettingsReader.GetStringSetting(parameters.AdditionalParameters) : null;
 
                 var isCancelled = tradingClient.CancelOrderAsync(Guid.Parse(parameters.OrderId), parameters.CancellationToken)?.Result ?? false;
 
@@ -1924,7 +1924,7 @@ namespace AlpacaVendor.Broker
                 Name = asset.Symbol,
                 ExchangeId = AlpacaTables.Exchanges[asset.Exchange].Id.ToString(),
                 QuotingCurrencyAssetID = asset.Class == AssetClass.Crypto ? this.GetQuoteCurrency(asset.Symbol) : this.messageAssets[a.g.낔()].Id,
-                SymbolType = AlpacaBrokerConversions.낿(asset.Class),
+                SymbolType = AlpacaBrokerConversions.Convert(asset.Class),
                 Description = !string.IsNullOrEmpty(asset.Name) ? asset.Name : SymbolDefaultDescriptions.GetDefaultDescription(asset.Symbol),
                 HistoryType = HistoryType.Last,
                 DeltaCalculationType = TradingPlatform.BusinessLayer.DeltaCalculationType.Absolute,
@@ -2038,12 +2038,12 @@ namespace AlpacaVendor.Broker
             {
                 AccountId = this.account.AccountId.ToString(),
                 OrderId = order.OrderId.ToString(),
-                Side = AlpacaBrokerConversions.낿(order.OrderSide),
-                OrderTypeId = AlpacaBrokerConversions.낿(order.OrderType),
+                Side = AlpacaBrokerConversions.Convert(order.OrderSide),
+                OrderTypeId = AlpacaBrokerConversions.Convert(order.OrderType),
                 Price = order.LimitPrice != null ? (double)order.LimitPrice.Value : 0,
                 TriggerPrice = order.StopPrice != null ? (double)order.StopPrice.Value : 0,
-                Status = AlpacaBrokerConversions.낿(order.OrderStatus),
-                TimeInForce = AlpacaBrokerConversions.낿(order.TimeInForce),
+                Status = AlpacaBrokerConversions.Convert(order.OrderStatus),
+                TimeInForce = AlpacaBrokerConversions.Convert(order.TimeInForce),
                 TotalQuantity = order.Quantity != null ? (double)order.Quantity.Value : 0,
                 FilledQuantity = (double)order.FilledQuantity,
                 OriginalStatus = order.OrderStatus.ToString(),
@@ -2162,8 +2162,8 @@ namespace AlpacaVendor.Broker
 
                 Price = (double)tradeUpdate.Price.Value,
                 Quantity = tradeUpdate.TradeQuantity.HasValue ? (double)tradeUpdate.TradeQuantity.Value : 0,
-                Side = AlpacaBrokerConversions.낿(tradeUpdate.Order.OrderSide),
-                OrderTypeId = AlpacaBrokerConversions.낿(tradeUpdate.Order.OrderType),
+                Side = AlpacaBrokerConversions.Convert(tradeUpdate.Order.OrderSide),
+                OrderTypeId = AlpacaBrokerConversions.Convert(tradeUpdate.Order.OrderType),
                 SymbolId = tradeUpdate.Order.AssetId.ToString(),
                 OrderId = tradeUpdate.Order.OrderId.ToString(),
                 DateTime = tradeUpdate.Order.UpdatedAtUtc.Value,
@@ -2374,7 +2374,7 @@ namespace AlpacaVendor.Broker
                 AccountId = this.account.AccountId.ToString(),
                 OpenPrice = (double)position.AverageEntryPrice,
                 PositionId = id,
-                Side = AlpacaBrokerConversions.낿(position.Side),
+                Side = AlpacaBrokerConversions.Convert(position.Side),
                 Quantity = (double)Math.Abs(position.Quantity)
             };
 
