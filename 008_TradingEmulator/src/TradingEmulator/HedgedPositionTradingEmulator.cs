@@ -99,7 +99,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 			// and 3 at 110 give 530 / 5 = 106. If no lot was matched, closedQuantity is zero and
 			// this decimal division throws.
 			double openPrice = (double)(closedTrades.Sum((EmulatorBasedHelper.PriceLevelItem item) => (decimal)item.Price * (decimal)item.Size) / closedQuantity);
-			double grossPnl = PositionKeeper.낿(new PnLRequestParameters
+			double grossPnl = PositionKeeper.CalculateGrossPnL(new PnLRequestParameters
 			{
 				OpenPrice = openPrice,
 				ClosePrice = trade.Price,
@@ -218,7 +218,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		return buyLeg.UnrealizedPl;
 	}
 
-	public override MessageOpenPosition? 낒(string positionId)
+	public override MessageOpenPosition? GetPosition(string positionId)
 	{
 		if (!(positionId == buyPositionId))
 		{
@@ -247,7 +247,7 @@ internal sealed class HedgedPositionTradingEmulator(MessageSymbol symbol, IFeeCa
 		낿(accountId, previousPnl, CreateTotalPnl());
 	}
 
-	internal override string? 낭(string positionId)
+	internal override string? GetFillPositionId(string positionId)
 	{
 		return null;
 	}

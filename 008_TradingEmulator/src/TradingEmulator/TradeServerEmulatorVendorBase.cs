@@ -381,7 +381,7 @@ namespace TradingEmulator
 
 				AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-				positionHolder = PositionKeeping.PositionKeeper.낿(symbol, feeCalculator, messageAccount.AccountId);
+				positionHolder = PositionKeeping.PositionKeeper.Create(symbol, feeCalculator, messageAccount.AccountId);
 				positionHolder.낿(OnNewMessage);
 				positionHolder.낿(OnUnrealizedPnLChanged);
 
@@ -526,7 +526,7 @@ namespace TradingEmulator
 
 							AccountInfoCalculatorsCache.TryGetValue(messageAccount.AccountId, out var accountInfoCalculator);
 
-							positionHolder = PositionKeeping.PositionKeeper.낿(symbol, feeCalculator, messageAccount.AccountId);
+							positionHolder = PositionKeeping.PositionKeeper.Create(symbol, feeCalculator, messageAccount.AccountId);
 
 							positionHolder.낿(OnNewMessage);
 							positionHolder.낿(OnUnrealizedPnLChanged);
@@ -739,7 +739,7 @@ namespace TradingEmulator
 					_ => double.NaN
 				};
 			}
-			var posHolders = PositionKeeping.PositionKeeper.낿(parameters, messageSymbol);
+			var posHolders = PositionKeeping.PositionKeeper.CalculateGrossPnL(parameters, messageSymbol);
 
 			double feeValue = 0;
 			if (feeCalculators.TryGetValue(parameters.Symbol.Id, out var calculator))

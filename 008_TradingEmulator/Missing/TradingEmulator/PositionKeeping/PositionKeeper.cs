@@ -45,13 +45,13 @@ internal abstract class PositionKeeper
     public abstract PnL? 낿(string positionId);
 
     /// <summary>The open position of that id.</summary>
-    public abstract MessageOpenPosition? 낒(string positionId);
+    public abstract MessageOpenPosition? GetPosition(string positionId);
 
     /// <summary>Adds a swap to a position's unrealized P/L.</summary>
     internal abstract void 낿(string positionId, double swap);
 
     /// <summary>The position id an order's fill goes to.</summary>
-    internal abstract string? 낭(string orderId);
+    internal abstract string? GetFillPositionId(string orderId);
 
     /// <summary>Closes every position (stop-out, delivery).</summary>
     internal abstract void 낿();
@@ -100,7 +100,7 @@ internal abstract class PositionKeeper
         };
 
         double fee = this.feeCalculator?.CalculateFee(position.Quantity, PositionImpactType.Close, closePrice) ?? 0.0;
-        double gross = 낿(new PnLRequestParameters
+        double gross = CalculateGrossPnL(new PnLRequestParameters
         {
             OpenPrice = position.OpenPrice,
             ClosePrice = closePrice,
@@ -122,7 +122,7 @@ internal abstract class PositionKeeper
     /// Creates the keeper for the symbol's netting: a buy and a sell leg where the symbol holds several positions, one
     /// netted position otherwise.
     /// </summary>
-    internal static PositionKeeper 낿(MessageSymbol symbol, IFeeCalculator? feeCalculator, string accountId)
+    internal static PositionKeeper Create(MessageSymbol symbol, IFeeCalculator? feeCalculator, string accountId)
     {
         if (symbol.NettingType == NettingType.MultiPosition)
             return new TradingEmulator.HedgedPositionTradingEmulator(symbol, feeCalculator!, accountId);
@@ -135,7 +135,7 @@ internal abstract class PositionKeeper
     /// sell, times the quantity in units (lots times lot size, or ticks times tick cost per tick size). NaN close
     /// price gives NaN.
     /// </summary>
-    internal static double 낿(PnLRequestParameters parameters, MessageSymbol symbol)
+    internal static double CalculateGrossPnL(PnLRequestParameters parameters, MessageSymbol symbol)
     {
         if (double.IsNaN(parameters.ClosePrice))
             return double.NaN;

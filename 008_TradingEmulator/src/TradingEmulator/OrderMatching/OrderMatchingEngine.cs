@@ -152,7 +152,7 @@ internal sealed class OrderMatchingEngine
                             return;
                         }
 
-                        var position = netPositionCalculator.낒(r.PositionId);
+                        var position = netPositionCalculator.GetPosition(r.PositionId);
                         if (position is null)
                         {
                             this.NewMessage?.Invoke(MessageDealTicket.CreateRefuseDealTicket(a.aa.낰() + messageOpenOrder.PositionId + a.aa.낣()));
@@ -174,7 +174,7 @@ internal sealed class OrderMatchingEngine
                                 return;
                             }
 
-                            messageOpenOrder.PositionId = netPositionCalculator.낭(r.PositionId);
+                            messageOpenOrder.PositionId = netPositionCalculator.GetFillPositionId(r.PositionId);
                             messageOpenOrder.Side = position.Side == Side.Buy
                                 ? Side.Sell
                                 : Side.Buy;
@@ -303,7 +303,7 @@ internal sealed class OrderMatchingEngine
                         return;
                     }
 
-                    var position = netPositionCalculator.낒(r.Position.Id);
+                    var position = netPositionCalculator.GetPosition(r.Position.Id);
                     if (position is null)
                     {
                         throw new Exception(a.aa.낗());
@@ -780,7 +780,7 @@ internal sealed class OrderMatchingEngine
                 {
                     AccountId = messageOpenOrder.AccountId,
                     OrderId = Guid.NewGuid().ToString(),
-                    PositionId = netPositionCalculator.낭(messageOpenOrder.OrderId),
+                    PositionId = netPositionCalculator.GetFillPositionId(messageOpenOrder.OrderId),
                     Side = counterSide,
                     OrderTypeId = a.aa.냯(),
                     Status = OrderStatus.Open,
@@ -822,7 +822,7 @@ internal sealed class OrderMatchingEngine
                 {
                     AccountId = messageOpenOrder.AccountId,
                     OrderId = Guid.NewGuid().ToString(),
-                    PositionId = netPositionCalculator.낭(messageOpenOrder.OrderId),
+                    PositionId = netPositionCalculator.GetFillPositionId(messageOpenOrder.OrderId),
                     Side = counterSide,
                     OrderTypeId = a.aa.냬(),
                     Status = OrderStatus.Open,

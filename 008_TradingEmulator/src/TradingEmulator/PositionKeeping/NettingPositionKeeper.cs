@@ -122,7 +122,7 @@ internal sealed class NettingPositionKeeper : PositionKeeper
             // give (200 + 330) / 5 = 106. This divides by the matched quantity, so it depends on
             // at least one open lot existing whenever a position exists.
             var openPrice = (double)(tradesToClose.Sum(item => (decimal)item.Price * (decimal)item.Size) / closeQuantity);
-            var price = PositionKeeper.낿(
+            var price = PositionKeeper.CalculateGrossPnL(
                 new PnLRequestParameters
                 {
                     OpenPrice = openPrice,
@@ -249,7 +249,7 @@ internal sealed class NettingPositionKeeper : PositionKeeper
             : null;
 
     /// <inheritdoc />
-    public override MessageOpenPosition? 낒(string _) =>
+    public override MessageOpenPosition? GetPosition(string _) =>
         this.state.Position;
 
     /// <inheritdoc />
@@ -300,7 +300,7 @@ internal sealed class NettingPositionKeeper : PositionKeeper
     }
 
     /// <inheritdoc />
-    internal override string? 낭(string _) =>
+    internal override string? GetFillPositionId(string _) =>
         null;
 
     /// <inheritdoc />
