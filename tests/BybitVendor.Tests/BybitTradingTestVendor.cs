@@ -14,7 +14,7 @@ namespace BybitVendor.Tests;
 /// local connection in the real environment with the default choices (auto interval, classic product), spot and
 /// linear only; the key, the secret and the server's addresses come from the connection's settings.
 /// </summary>
-internal sealed class BybitTradingTestVendor : 낗.BybitTradingVendor
+internal sealed class BybitTradingTestVendor : BybitV5Trading.BybitTradingVendor
 {
     public const string Name = "Bybit V5 (trading implementation)";
 

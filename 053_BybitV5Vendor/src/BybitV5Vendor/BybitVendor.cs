@@ -324,7 +324,7 @@ public class BybitVendor : Vendor
 
             // The history-loading flags are applied only to the trading wrapper; the market-data
             // wrapper has no such properties set.
-            _client = new 낗.BybitTradingVendor(tradingClient, _externalMarketDataVendor, productRelativePath)
+            _client = new BybitV5Trading.BybitTradingVendor(tradingClient, _externalMarketDataVendor, productRelativePath)
             {
                 LoadUserTradesHistory = settings.GetValueOrDefault(false, new string[] { Resources.trading, Resources.loadUserTradesHistory }),
                 LoadUserOrdersHistory = settings.GetValueOrDefault(false, new string[] { Resources.trading, Resources.loadUserOrdersHistory })

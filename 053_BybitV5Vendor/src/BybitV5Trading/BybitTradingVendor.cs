@@ -30,7 +30,7 @@ using PnLItemBasic = TradingPlatform.BusinessLayer.PnLItemBasic;
 using PnLRequestParameters = TradingPlatform.BusinessLayer.PnLRequestParameters;
 using SettingItemLabel = TradingPlatform.BusinessLayer.SettingItemLabel;
 
-namespace 낗
+namespace BybitV5Trading
 {
     internal class BybitTradingVendor : BybitV5VendorServiceImpl, ISymbolLookup
     {

@@ -6,7 +6,7 @@ using TradingPlatform.BusinessLayer.Utils;
 using BybitV5API.API;
 using BybitV5Vendor;
 
-namespace 낗 {
+namespace BybitV5Trading {
     internal static class OrderSettingsHelper {
 
         internal const string PostOnly = "Post-Only";

@@ -1,4 +1,4 @@
-namespace 낗
+namespace BybitV5Trading
 {
     using System;
     using BybitV5API.API;
