@@ -10,9 +10,7 @@ namespace Com.Lmax.Api
     /// </summary>
     public partial class LmaxClient
     {
-        internal bool 낒낼낔 { get => IsFirstAccountEvent; set => IsFirstAccountEvent = value; }
 
-        internal List<object> 낒낼냩 => _packages;
 
         internal List<Instrument> 낒() => GetInstruments();
 

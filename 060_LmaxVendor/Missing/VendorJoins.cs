@@ -109,11 +109,11 @@ namespace 낗
     {
         private readonly OrderBookEventState state = new OrderBookEventState();
 
-        internal bool 낒낼냧 { get => state.IsFirstSet; set => state.IsFirstSet = value; }
+        internal bool IsLevelOneSubscribed { get => state.IsFirstSet; set => state.IsFirstSet = value; }
 
-        internal bool 낒낼냪 { get => state.IsSecondSet; set => state.IsSecondSet = value; }
+        internal bool IsAllLevelsSubscribed { get => state.IsSecondSet; set => state.IsSecondSet = value; }
 
-        internal OrderBookEvent 낒낼냟 { get => state.Event; set => state.Event = value; }
+        internal OrderBookEvent LastBookEvent { get => state.Event; set => state.Event = value; }
     }
 
     /// <summary>A position's stop-loss and take-profit offsets (PricePair: first the stop-loss, second the take-profit).</summary>
@@ -121,9 +121,9 @@ namespace 낗
     {
         public SlTpOffsets(decimal? stopLossOffset, decimal? takeProfitOffset) : base(stopLossOffset, takeProfitOffset) { }
 
-        internal decimal? 낒낼낸 { get => FirstPrice; set => FirstPrice = value; }
+        internal decimal? StopLossOffset { get => FirstPrice; set => FirstPrice = value; }
 
-        internal decimal? 낒낼낦 { get => SecondPrice; set => SecondPrice = value; }
+        internal decimal? TakeProfitOffset { get => SecondPrice; set => SecondPrice = value; }
     }
 
     /// <summary>An entry of a price pair; nothing in the part reads its members.</summary>
@@ -132,15 +132,12 @@ namespace 낗
     /// <summary>A queued history request (HistoryRequestItem).</summary>
     internal sealed class QueuedHistoryRequest : HistoryRequestItem
     {
-        internal HistoryRequestParameters 낒낼낵 { get => Parameters; set => Parameters = value; }
 
-        internal Action<IList<IHistoryItem>> 낒낼났 { get => Callback; set => Callback = value; }
     }
 
     /// <summary>The history request queue (HistoryRequestProcessor).</summary>
     internal sealed class HistoryRequestQueue : HistoryRequestProcessor
     {
-        internal Func<HistoryRequestParameters, IList<IHistoryItem>> 낒낼낡 { get => HistoryLoader; set => HistoryLoader = value; }
     }
 
     /// <summary>The position event queue (OpenPositionUpdateProcessor).</summary>
@@ -148,7 +145,7 @@ namespace 낗
     {
         private readonly OpenPositionUpdateProcessor processor = new OpenPositionUpdateProcessor();
 
-        internal Action<PositionEvent> 낒낼낚 { get => processor.OnNotify; set => processor.OnNotify = value; }
+        internal Action<PositionEvent> OnNotify { get => processor.OnNotify; set => processor.OnNotify = value; }
 
         internal void Start() => processor.Start();
 
@@ -189,13 +186,13 @@ namespace 낗
     internal static class VendorToolKit
     {
         /// <summary>Currency pairs that are crypto.</summary>
-        internal static IEnumerable<string> 낒낼냼 => LMAXToolKit.cryptoCurrencies;
+        internal static IEnumerable<string> CryptoCurrencies => LMAXToolKit.cryptoCurrencies;
 
         /// <summary>
         /// Crypto instruments of the second crypto group. The names are in the part's hidden table, which is not in
         /// the repository, so the set is empty.
         /// </summary>
-        internal static readonly HashSet<string> 낒낼넄 = new HashSet<string>();
+        internal static readonly HashSet<string> SecondGroupCryptoInstruments = new HashSet<string>();
 
         internal static double 낿(string text) => LMAXToolKit.ConvertStrToDouble(text);
 

@@ -265,7 +265,7 @@ namespace LMAXVendor
 
             evBatcher = new Shared.PositionEventQueue
                             {
-                                낒낼낚 = ProcessPosition
+                                OnNotify = ProcessPosition
                             };
 
             this.isTestConnection = true;
@@ -290,7 +290,7 @@ namespace LMAXVendor
                 
                 // Buffers incoming client messages until OnConnected has subscribed the
                 // instruments and replays them.
-                this.lmaxClient.낒낼낔 = false;
+                this.lmaxClient.IsFirstAccountEvent = false;
 
                 bool useWebBrowser = false;
                 var itemUseWebBrowser = connectRequestParameters.ConnectionSettings.GetItemByPath(a.w.냖(), a.w.냄());
@@ -430,7 +430,7 @@ namespace LMAXVendor
                     }                    
                 }
 
-                HistoryRequestResolver = new Shared.HistoryRequestQueue { 낒낼낡 = this.LoadLowLevel1History };
+                HistoryRequestResolver = new Shared.HistoryRequestQueue { HistoryLoader = this.LoadLowLevel1History };
                 
                 HistoryRequestResolver.Start();
 
@@ -507,14 +507,14 @@ namespace LMAXVendor
 
             // The flag is raised, and only then is the buffer replayed and cleared, so no buffered
             // message is skipped and none is processed twice.
-            this.lmaxClient.낒낼낔 = true;
+            this.lmaxClient.IsFirstAccountEvent = true;
 
-            for (int i = 0; i < this.lmaxClient.낒낼냩.Count; i++)
+            for (int i = 0; i < this.lmaxClient._packages.Count; i++)
             {
-                this.lmaxGateway_NewMessage(this.lmaxClient.낒낼냩[i]);
+                this.lmaxGateway_NewMessage(this.lmaxClient._packages[i]);
             }
 
-            this.lmaxClient.낒낼냩.Clear();
+            this.lmaxClient._packages.Clear();
 
             this.cancellationTokenSource = new CancellationTokenSource();
 
@@ -716,7 +716,7 @@ namespace LMAXVendor
 
                 if (assetClass == a.w.냐())
                 {
-                    if (Shared.VendorToolKit.낒낼냼.Contains(message.Name))
+                    if (Shared.VendorToolKit.CryptoCurrencies.Contains(message.Name))
                     {
                         message.SymbolType = SymbolType.Crypto;
                         message.GroupId = a.w.냜();
@@ -730,7 +730,7 @@ namespace LMAXVendor
                 {
                     message.SymbolType = SymbolType.Crypto;
 
-                    if (Shared.VendorToolKit.낒낼넄.Contains(message.Name))
+                    if (Shared.VendorToolKit.SecondGroupCryptoInstruments.Contains(message.Name))
                     {
                         message.GroupId = a.w.냻();
                     }
@@ -916,7 +916,7 @@ namespace LMAXVendor
             {
                 case SubscribeQuoteType.OneLevel:
                     {
-                        temp.낒낼냧 = true;
+                        temp.IsLevelOneSubscribed = true;
 
                         this.dayBarCreator.CreateDbFromHistory(parameters.SymbolId, HistoryType.Bid, null);
 
@@ -925,7 +925,7 @@ namespace LMAXVendor
 
                 case SubscribeQuoteType.AllLevels:
                     {
-                        temp.낒낼냪 = true;
+                        temp.IsAllLevelsSubscribed = true;
 
                         this.lmaxClient.LevelSubsription(symbolId, true);
 
@@ -940,9 +940,9 @@ namespace LMAXVendor
 
             // A book event already cached for the symbol is pushed at once, so a new subscriber
             // does not wait for the next change.
-            if (temp.낒낼냟 != null)
+            if (temp.LastBookEvent != null)
             {
-                this.OnBookEvent(temp.낒낼냟);
+                this.OnBookEvent(temp.LastBookEvent);
             }
         }
 
@@ -965,7 +965,7 @@ namespace LMAXVendor
             {
                 case SubscribeQuoteType.OneLevel:
                     {
-                        temp.낒낼냧 = false;
+                        temp.IsLevelOneSubscribed = false;
 
                         break;
                     }
@@ -996,18 +996,18 @@ namespace LMAXVendor
                 this.subscriptions[symbolId] = temp = new Shared.QuoteSubscriptionState();
             }
 
-            temp.낒낼냟 = orderBookEvent;
+            temp.LastBookEvent = orderBookEvent;
 
             // The last book event is always cached for later subscribers, but quotes are sent only
             // while OneLevel is on.
-            if (!temp.낒낼냧 && !temp.낒낼냪)
+            if (!temp.IsLevelOneSubscribed && !temp.IsAllLevelsSubscribed)
             {
                 return;
             }
 
             DateTime timestamp = new DateTime(Shared.VendorToolKit.낿(orderBookEvent.Timestamp));
 
-            if (temp.낒낼냧)
+            if (temp.IsLevelOneSubscribed)
             {
                 double bid = double.NaN;
                 double bidSize = double.NaN;
@@ -1071,14 +1071,14 @@ namespace LMAXVendor
                 this.subscriptions[symbolId] = temp = new Shared.QuoteSubscriptionState();
             }
 
-            if (!temp.낒낼냪)
+            if (!temp.IsAllLevelsSubscribed)
             {
                 return;
             }
 
             DateTime timestamp = new DateTime(Shared.VendorToolKit.낿(orderBookEvent.Timestamp));
 
-            if (temp.낒낼냪)
+            if (temp.IsAllLevelsSubscribed)
             {
                 DOMQuote domQuote = new DOMQuote(symbolId, timestamp);
 
@@ -1157,7 +1157,7 @@ namespace LMAXVendor
 
             // History requests are queued on the resolver, keyed by symbol, and this thread waits
             // for the callback in 200 ms steps; cancelling the token ends the wait by throwing.
-            HistoryRequestResolver.Push(new Shared.QueuedHistoryRequest { 낒낼낵 = requestParameters, 낒낼났 = callback }, delay, $"{requestParameters.Symbol}");
+            HistoryRequestResolver.Push(new Shared.QueuedHistoryRequest { Parameters = requestParameters, Callback = callback }, delay, $"{requestParameters.Symbol}");
 
             while (!isDone)
             {
@@ -1410,7 +1410,7 @@ namespace LMAXVendor
                     // 1.1000 open gives 0.0050, and the current take-profit is kept.
                     decimal? trailingStopLossOffset = request.Side == Side.Buy ? ((decimal)request.TriggerPrice - openPrice) : (openPrice - (decimal)request.TriggerPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.낒낼낦);
+                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.TakeProfitOffset);
                 }
                 else
                 {
@@ -1418,7 +1418,7 @@ namespace LMAXVendor
                     // for a buy, 1.1000 open minus 1.0950 price gives 0.0050.
                     decimal? stopProfitOffset = request.Side == Side.Buy ? (openPrice - (decimal)request.Price) : ((decimal)request.Price - openPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.낒낼낸, stopProfitOffset);
+                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.StopLossOffset, stopProfitOffset);
                 }
 
                 // The client call returns an error text, and an empty result means success.
@@ -1567,13 +1567,13 @@ namespace LMAXVendor
                 {
                     decimal? trailingStopLossOffset = request.Side == Side.Buy ? ((decimal)request.TriggerPrice - openPrice) : (openPrice - (decimal)request.TriggerPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.낒낼낦);
+                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.TakeProfitOffset);
                 }
                 else
                 {
                     decimal? stopProfitOffset = request.Side == Side.Buy ? (openPrice - (decimal)request.Price) : ((decimal)request.Price - openPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.낒낼낸, stopProfitOffset);
+                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.StopLossOffset, stopProfitOffset);
                 }
 
                 if (!string.IsNullOrEmpty(requestId))
@@ -1666,11 +1666,11 @@ namespace LMAXVendor
                 string error;
                 if (modifyData.Order.OrderTypeId == a.w.낢())
                 {
-                    error = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, null, data == null ? null : data.낒낼낦);
+                    error = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, null, data == null ? null : data.TakeProfitOffset);
                 }
                 else
                 {
-                    error = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, data == null ? null : data.낒낼낸, null);
+                    error = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, data == null ? null : data.StopLossOffset, null);
                 }
 
                 if (!string.IsNullOrEmpty(error))
@@ -2040,7 +2040,7 @@ namespace LMAXVendor
                     {
                         this.openOrders[tpOrder.OrderId] = tpOrder;
 
-                        if (close2SData != null && close2SData.낒낼낦 != null)
+                        if (close2SData != null && close2SData.TakeProfitOffset != null)
                         {
                             tpOrder.Status = OrderStatus.Opened;
                         }
@@ -2054,7 +2054,7 @@ namespace LMAXVendor
                         }
                     }
                 }
-                else if (close2SData != null && close2SData.낒낼낦 != null)
+                else if (close2SData != null && close2SData.TakeProfitOffset != null)
                 {
                     MessageCloseOrder closeMsgTp = new MessageCloseOrder { OrderId = tpOrderId };
 
@@ -2071,7 +2071,7 @@ namespace LMAXVendor
                             AccountId = messageOpenPosition.AccountId,
                             OrderTypeId = a.w.낕(),
                             Side = type,
-                            Price = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)close2SData.낒낼낦.Value),
+                            Price = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)close2SData.TakeProfitOffset.Value),
                             PositionId = messageOpenPosition.PositionId,
                             TotalQuantity = Math.Abs(messageOpenPosition.Quantity),
                             TimeInForce = TimeInForce.GTC,
@@ -2111,7 +2111,7 @@ namespace LMAXVendor
                     {
                         this.openOrders[slOrder.OrderId] = slOrder;
 
-                        if ((close2SData != null) && (close2SData.낒낼낸 != null))
+                        if ((close2SData != null) && (close2SData.StopLossOffset != null))
                         {
                             slOrder.Status = OrderStatus.Opened;
                         }
@@ -2125,7 +2125,7 @@ namespace LMAXVendor
                         }
                     }
                 }
-                else if ((close2SData != null) && (close2SData.낒낼낸 != null))
+                else if ((close2SData != null) && (close2SData.StopLossOffset != null))
                 {
                     MessageCloseOrder closeMsgSl = new MessageCloseOrder { OrderId = slOrderId };
 
@@ -2142,7 +2142,7 @@ namespace LMAXVendor
                                                                       AccountId = messageOpenPosition.AccountId,
                                                                       OrderTypeId = a.w.낢(),
                                                                       Side = type,
-                                                                      TriggerPrice = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)close2SData.낒낼낸.Value),
+                                                                      TriggerPrice = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)close2SData.StopLossOffset.Value),
                                                                       PositionId = messageOpenPosition.PositionId,
                                                                       TotalQuantity = Math.Abs(messageOpenPosition.Quantity),
                                                                       TimeInForce = TimeInForce.GTC,
@@ -2192,7 +2192,7 @@ namespace LMAXVendor
                         {
                             Side type = tempPosition.Side == Side.Buy ? Side.Sell : Side.Buy;
 
-                            if (value != null && value.낒낼낦 != null)
+                            if (value != null && value.TakeProfitOffset != null)
                             {
                                 MessageCloseOrder closeMsgTp = new MessageCloseOrder { OrderId = Shared.VendorToolKit.낭(tempPosition.PositionId) };
 
@@ -2209,14 +2209,14 @@ namespace LMAXVendor
                                     TotalQuantity = Math.Abs(tempPosition.Quantity),
                                     TimeInForce = TimeInForce.GTC,
                                     Status = OrderStatus.Cancelled,
-                                    Price = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, (double)value.낒낼낦.Value),
+                                    Price = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, (double)value.TakeProfitOffset.Value),
                                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                 };
 
                                 this.PushMessage(closeMsgTp);
                                 this.PushMessage(messageOrderHistoryTp);
                             }
-                            if (value != null && value.낒낼낸 != null)
+                            if (value != null && value.StopLossOffset != null)
                             {
                                 MessageCloseOrder closeMsgSl = new MessageCloseOrder { OrderId = Shared.VendorToolKit.낒(tempPosition.PositionId) };
 
@@ -2233,7 +2233,7 @@ namespace LMAXVendor
                                     TotalQuantity = Math.Abs(tempPosition.Quantity),
                                     TimeInForce = TimeInForce.GTC,
                                     Status = OrderStatus.Cancelled,
-                                    TriggerPrice = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, -(double)value.낒낼낸.Value),
+                                    TriggerPrice = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, -(double)value.StopLossOffset.Value),
                                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                 };
 
