@@ -389,14 +389,14 @@ namespace LMAXVendor
                     row.AddCell(trades[i].Side == 0 ? a.w.낒낽() : a.w.낒낦());
                     row.AddCell(trades[i].OrderID);
 
-                    string instrumentName = client.낿(Convert.ToInt64(trades[i].SecurityID)).Name;
+                    string instrumentName = client.GetInstrument(Convert.ToInt64(trades[i].SecurityID)).Name;
                     row.AddCell(instrumentName);
 
                     if (chargesBySymbol != null) {
                         row.AddCell(0);
                         row.AddCell(0);
 
-                        Instrument instrument = client.낒(instrumentName.ToUpper());
+                        Instrument instrument = client.GetInstrument(instrumentName.ToUpper());
 
                         // If the instrument is not found, the row ends without its two last charge
                         // cells and is shorter than the column list.
@@ -471,7 +471,7 @@ namespace LMAXVendor
                     double quantity = VendorToolKit.낿(lines[rowIndex][3].ToLower());
                     string orderId = lines[rowIndex][9];
 
-                    Instrument instrument = client.낒(instrumentName.ToUpper());
+                    Instrument instrument = client.GetInstrument(instrumentName.ToUpper());
 
                     row.AddCell(tradeTime, new DateTimeFormattingDescription(tradeTime));
                     row.AddCell(accountName);

@@ -502,7 +502,7 @@ namespace LMAXVendor
 
                 // Each listed instrument is subscribed first; messages that arrived before this
                 // point were buffered by the client.
-                this.lmaxClient.낒(this.instrumentIds[i]);
+                this.lmaxClient.Subscribe(this.instrumentIds[i]);
             }
 
             // The flag is raised, and only then is the buffer replayed and cleared, so no buffered
@@ -532,7 +532,7 @@ namespace LMAXVendor
                                                   return;
                                               }
 
-                                              this.lmaxClient.낭(this.instrumentIds[i]);
+                                              this.lmaxClient.SubscribeOnTradingStatus(this.instrumentIds[i]);
                                           }
                                       }, token);
 
@@ -555,7 +555,7 @@ namespace LMAXVendor
         /// <returns>Account information</returns>
         public override IList<MessageAccount> GetAccounts(CancellationToken token)
         {
-            AccountDetails account = this.lmaxClient.냶();
+            AccountDetails account = this.lmaxClient.GetBalance();
 
             if (account == null)
             {
@@ -601,7 +601,7 @@ namespace LMAXVendor
             
             this.AccountMessage = message;
 
-            this.lmaxClient.냎();
+            this.lmaxClient.CheckAccountStateRequest();
 
             return new List<MessageAccount>() { message };
         }
@@ -682,7 +682,7 @@ namespace LMAXVendor
 
             List<MessageSymbol> messages = new List<MessageSymbol>();
 
-            List<Instrument> tmpInstrument = this.lmaxClient.낒();
+            List<Instrument> tmpInstrument = this.lmaxClient.GetInstruments();
 
             for (int i = 0; i < tmpInstrument.Count; i++)
             {
@@ -870,7 +870,7 @@ namespace LMAXVendor
         /// <returns>List of sessions</returns>
         public override IList<MessageSessionsContainer> GetSessions(CancellationToken token)
         {
-            List<Instrument> instruments = this.lmaxClient.낒();
+            List<Instrument> instruments = this.lmaxClient.GetInstruments();
 
             if (token.IsCancellationRequested)
             {
@@ -972,7 +972,7 @@ namespace LMAXVendor
 
                 case SubscribeQuoteType.AllLevels:
                     {
-                        this.lmaxClient.LevelSubsription(this.lmaxClient.낿(symbolId).ToString(), false);
+                        this.lmaxClient.LevelSubsription(this.lmaxClient.GetInstrumentID(symbolId).ToString(), false);
 
                         break;
                     }
@@ -981,7 +981,7 @@ namespace LMAXVendor
 
         private void OnBookEvent(OrderBookEvent orderBookEvent)
         {
-            Instrument instrument = this.lmaxClient.낿(orderBookEvent.InstrumentId);
+            Instrument instrument = this.lmaxClient.GetInstrument(orderBookEvent.InstrumentId);
 
             if (instrument == null)
             {
@@ -1056,7 +1056,7 @@ namespace LMAXVendor
 
         private void OnLevel2(OrderBookEvent orderBookEvent)
         {
-            Instrument instrument = this.lmaxClient.낿(orderBookEvent.InstrumentId);
+            Instrument instrument = this.lmaxClient.GetInstrument(orderBookEvent.InstrumentId);
 
             if (instrument == null)
             {
@@ -1290,7 +1290,7 @@ namespace LMAXVendor
                 return result;
             }
 
-            long instrumentId = this.lmaxClient.낿(message.Name);
+            long instrumentId = this.lmaxClient.GetInstrumentID(message.Name);
 
             if (instrumentId == -1)
             {
@@ -1345,7 +1345,7 @@ namespace LMAXVendor
 
                 string msg;
 
-                if (this.lmaxClient.낿(OrderSpecification, out msg))
+                if (this.lmaxClient.PlaceOrder(OrderSpecification, out msg))
                 {
                     result = TradingOperationResult.CreateSuccess(request.RequestId, msg);
                 }
@@ -1410,7 +1410,7 @@ namespace LMAXVendor
                     // 1.1000 open gives 0.0050, and the current take-profit is kept.
                     decimal? trailingStopLossOffset = request.Side == Side.Buy ? ((decimal)request.TriggerPrice - openPrice) : (openPrice - (decimal)request.TriggerPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.TakeProfitOffset);
+                    requestId = this.lmaxClient.UpdateOrder(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.TakeProfitOffset);
                 }
                 else
                 {
@@ -1418,7 +1418,7 @@ namespace LMAXVendor
                     // for a buy, 1.1000 open minus 1.0950 price gives 0.0050.
                     decimal? stopProfitOffset = request.Side == Side.Buy ? (openPrice - (decimal)request.Price) : ((decimal)request.Price - openPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.StopLossOffset, stopProfitOffset);
+                    requestId = this.lmaxClient.UpdateOrder(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.StopLossOffset, stopProfitOffset);
                 }
 
                 // The client call returns an error text, and an empty result means success.
@@ -1509,7 +1509,7 @@ namespace LMAXVendor
 
                 this.orderIds.Add(orderId);
 
-                string requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), orderId, setStopLossOffset, setTakeProfitOffset);
+                string requestId = this.lmaxClient.UpdateOrder(order.InstrumentId, this.GetRequestId(), orderId, setStopLossOffset, setTakeProfitOffset);
 
                 if (string.IsNullOrEmpty(requestId))
                 {
@@ -1567,13 +1567,13 @@ namespace LMAXVendor
                 {
                     decimal? trailingStopLossOffset = request.Side == Side.Buy ? ((decimal)request.TriggerPrice - openPrice) : (openPrice - (decimal)request.TriggerPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.TakeProfitOffset);
+                    requestId = this.lmaxClient.UpdateOrder(order.InstrumentId, this.GetRequestId(), positionOrderId, trailingStopLossOffset, close2SData == null ? null : close2SData.TakeProfitOffset);
                 }
                 else
                 {
                     decimal? stopProfitOffset = request.Side == Side.Buy ? (openPrice - (decimal)request.Price) : ((decimal)request.Price - openPrice);
 
-                    requestId = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.StopLossOffset, stopProfitOffset);
+                    requestId = this.lmaxClient.UpdateOrder(order.InstrumentId, this.GetRequestId(), positionOrderId, close2SData == null ? null : close2SData.StopLossOffset, stopProfitOffset);
                 }
 
                 if (!string.IsNullOrEmpty(requestId))
@@ -1590,7 +1590,7 @@ namespace LMAXVendor
         {
             TradingOperationResult result = TradingOperationResult.CreateSuccess(modifyData.RequestId);
 
-            long instrumentId = this.lmaxClient.낿(modifyData.Order.Symbol.Name);
+            long instrumentId = this.lmaxClient.GetInstrumentID(modifyData.Order.Symbol.Name);
 
             if (string.IsNullOrEmpty(modifyData.Order.PositionId))
             {
@@ -1614,7 +1614,7 @@ namespace LMAXVendor
                     orderId);
 
                 string error;
-                if (!this.lmaxClient.낿(request, symbolId, out error))
+                if (!this.lmaxClient.CancelOrder(request, symbolId, out error))
                 {
                     result = TradingOperationResult.CreateError(
                         modifyData.RequestId,
@@ -1666,11 +1666,11 @@ namespace LMAXVendor
                 string error;
                 if (modifyData.Order.OrderTypeId == a.w.낢())
                 {
-                    error = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, null, data == null ? null : data.TakeProfitOffset);
+                    error = this.lmaxClient.UpdateOrder(order.InstrumentId, this.GetRequestId(), positionOrderId, null, data == null ? null : data.TakeProfitOffset);
                 }
                 else
                 {
-                    error = this.lmaxClient.낿(order.InstrumentId, this.GetRequestId(), positionOrderId, data == null ? null : data.StopLossOffset, null);
+                    error = this.lmaxClient.UpdateOrder(order.InstrumentId, this.GetRequestId(), positionOrderId, data == null ? null : data.StopLossOffset, null);
                 }
 
                 if (!string.IsNullOrEmpty(error))
@@ -1699,7 +1699,7 @@ namespace LMAXVendor
                 return result;
             }
 
-            long instrumentId = this.lmaxClient.낿(positionInfo.Position.Symbol.Name);
+            long instrumentId = this.lmaxClient.GetInstrumentID(positionInfo.Position.Symbol.Name);
 
             Order order = this.lmaxClient.GetOrderByOrderId(positionInfo.Position.Id);
 
@@ -1723,7 +1723,7 @@ namespace LMAXVendor
 
             string pos = string.Empty;
 
-            if (!this.lmaxClient.낿(spec, out pos))
+            if (!this.lmaxClient.ClosePosition(spec, out pos))
             {
                 result = TradingOperationResult.CreateError(
                     positionInfo.RequestId,
@@ -1903,7 +1903,7 @@ namespace LMAXVendor
         /// </summary>
         public void ProcessPosition(PositionEvent position)
         {
-            Instrument instrument = this.lmaxClient.낿(position.InstrumentId);
+            Instrument instrument = this.lmaxClient.GetInstrument(position.InstrumentId);
 
             if (instrument == null)
             {
@@ -1960,7 +1960,7 @@ namespace LMAXVendor
             {
                 Shared.WebPositionRecord tempPosItem = kvp.Value;
 
-                Order order_bid1 = this.lmaxClient.냶(kvp.Key);
+                Order order_bid1 = this.lmaxClient.GetOrderByOrderId(kvp.Key);
                 
                 if (order_bid1 != null)
                 {
@@ -2276,7 +2276,7 @@ namespace LMAXVendor
                 this.instructionIds[order.OrderId] = order.InstructionId;
             }
 
-            Instrument instrument = this.lmaxClient.낿(order.InstrumentId);
+            Instrument instrument = this.lmaxClient.GetInstrument(order.InstrumentId);
 
             if (instrument == null)
             {
@@ -2479,7 +2479,7 @@ namespace LMAXVendor
                                         SymbolId = execution.Order.InstrumentId.ToString()
                                     };
 
-            Instrument instrument = this.lmaxClient.낿(execution.Order.InstrumentId);
+            Instrument instrument = this.lmaxClient.GetInstrument(execution.Order.InstrumentId);
 
             trade.OrderTypeId = !string.IsNullOrEmpty(orderTypeId) ? orderTypeId : a.w.낝();
 
@@ -2630,7 +2630,7 @@ namespace LMAXVendor
                 return null;
             }
 
-            Instrument instrument = this.lmaxClient.낿(Convert.ToInt64(parameters.Symbol.Id));
+            Instrument instrument = this.lmaxClient.GetInstrument(Convert.ToInt64(parameters.Symbol.Id));
 
             if (instrument == null)
             {
