@@ -74,7 +74,7 @@ public sealed partial class ElraZo : Vendor
 
 		try
 		{
-			var _financialRootObjects = 낤.낤냟.낰( restClient, [ _symbol.Id ], x.CancellationToken );
+			var _financialRootObjects = restClient.GetFinancials( [ _symbol.Id ], x.CancellationToken );
 
 			// An empty result or a null first element both end with the header-only report; only
 			// the first root object is read.
@@ -206,7 +206,7 @@ public sealed partial class ElraZo : Vendor
 
 		try
 		{
-			var _financialRootObjects = 낤.낤냟.낰( restClient, [ _symbol.Id ], x.CancellationToken );
+			var _financialRootObjects = restClient.GetFinancials( [ _symbol.Id ], x.CancellationToken );
 
 			if ( !_financialRootObjects.Any() || 
 			    _financialRootObjects.FirstOrDefault() is not { } _financialRootObject )
@@ -287,7 +287,7 @@ public sealed partial class ElraZo : Vendor
 			// converter picks the concrete message type used by the switch below.
 			var _jsonSerializerOptions = new JsonSerializerOptions();
 
-			_jsonSerializerOptions.Converters.Add( new 낤.낤냪() );
+			_jsonSerializerOptions.Converters.Add( new global::ElraZo.WebSocketApi.Account.MessageAccountConverter() );
 
 			switch ( JsonSerializer.Deserialize< global::ElraZo.WebSocketApi.Account.MessageAccountBase >( y.Message, _jsonSerializerOptions ) )
 			{
@@ -305,7 +305,7 @@ public sealed partial class ElraZo : Vendor
 					// The streamed event is used only as a trigger; the full order is re-fetched
 					// over REST. The null-forgiving FirstOrDefault throws if none is returned,
 					// which the outer catch logs.
-					var _norbefenOrder = 낤.낤냟.낿( restClient, _order.Account, _order.Id.ToString(), CancellationToken.None ).Order.FirstOrDefault()!;
+					var _norbefenOrder = restClient.GetOrder( _order.Account, _order.Id.ToString(), CancellationToken.None ).Order.FirstOrDefault()!;
 
 					// The status from the stream overrides the fetched one, since it is the event
 					// being reported.
@@ -324,7 +324,7 @@ public sealed partial class ElraZo : Vendor
 								// After a fill the position list is reloaded and both caches are
 								// reconciled to it: every returned position is re-pushed and
 								// stored by id and by symbol.
-								if ( 낤.낤냟.낒( restClient, _order.Account, CancellationToken.None ).Positions is
+								if ( restClient.GetPositions( _order.Account, CancellationToken.None ).Positions is
 									{ Position: { } _norbefenPositions } )
 								{
 									// These start as all cached keys; whatever is not seen in the
@@ -427,7 +427,7 @@ public sealed partial class ElraZo : Vendor
 		{
 			var _jsonSerializerOptions = new JsonSerializerOptions();
 
-			_jsonSerializerOptions.Converters.Add( new 낤.낤냧() );
+			_jsonSerializerOptions.Converters.Add( new global::ElraZo.WebSocketApi.Market.MarketEventJsonConverter() );
 
 			switch ( JsonSerializer.Deserialize< global::ElraZo.WebSocketApi.Market.MessageMarketEventBase >( y.Message, _jsonSerializerOptions ) )
 			{
