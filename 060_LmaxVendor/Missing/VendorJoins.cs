@@ -182,7 +182,7 @@ namespace 낗
             : base(client, siteHelper, accountSite, vendor, login) { }
     }
 
-    /// <summary>The toolkit (LMAXToolKit) under the names the vendor calls.</summary>
+    /// <summary>The toolkit's crypto lists the vendor reads (LMAXToolKit).</summary>
     internal static class VendorToolKit
     {
         /// <summary>Currency pairs that are crypto.</summary>
@@ -193,31 +193,6 @@ namespace 낗
         /// the repository, so the set is empty.
         /// </summary>
         internal static readonly HashSet<string> SecondGroupCryptoInstruments = new HashSet<string>();
-
-        internal static double 낿(string text) => LMAXToolKit.ConvertStrToDouble(text);
-
-        internal static long 낿(long lmaxTicks) => LMAXToolKit.LMAXTicksToMicrosoftTicks(lmaxTicks);
-
-        internal static bool 낿(Instrument instrument) => LMAXToolKit.IsUsesFixedCommission(instrument);
-
-        internal static Com.Lmax.Api.TimeInForce 낿(TradingPlatform.BusinessLayer.TimeInForce timeInForce) => LMAXToolKit.ConvertToLMAXTimeInForce(timeInForce);
-
-        internal static TradingPlatform.BusinessLayer.TimeInForce 낿(Com.Lmax.Api.TimeInForce timeInForce) => LMAXToolKit.ConvertLMAXTimeInForceToPlatformTimeInForce(timeInForce);
-
-        internal static string 낿(Com.Lmax.Api.Order.OrderType orderType) => LMAXToolKit.ConvertLmaxOrderTypeToPlatformOrderType(orderType);
-
-        internal static string 낒(string orderId) => LMAXToolKit.CreateStopLoss(orderId);
-
-        internal static string 낭(string orderId) => LMAXToolKit.CreateTakeProfit(orderId);
-
-        internal static double 낿(Side side, double openPrice, double offset) => LMAXToolKit.GetProfitLost(side, openPrice, offset);
-
-        internal static MessageClosePosition 낿(MessageOpenPosition position) => LMAXToolKit.GetClosePositionMessage(position);
-
-        internal static double 낿(Instrument instrument, double quantity, decimal ask, decimal rate) => LMAXToolKit.CalculateCommission(instrument, quantity, ask, rate);
-
-        internal static double 낿(Dictionary<string, Dictionary<double, double>> schedule, string instrumentName, double notionalValue) =>
-            LMAXToolKit.GetDepositCollateralRequirement(schedule, instrumentName, notionalValue);
     }
 
     /// <summary>The report builders (LMAXReport) under the names the vendor calls.</summary>

@@ -87,7 +87,7 @@ namespace LMAXVendor
                                     }
                                 case ComparingType.Double: {
                                         try {
-                                            double number = VendorToolKit.낿(text);
+                                            double number = LMAXToolKit.ConvertStrToDouble(text);
                                             value = number;
 
                                             // A zero value keeps its raw text and gets no
@@ -201,7 +201,7 @@ namespace LMAXVendor
                                     }
                                 case ComparingType.Double: {
                                         try {
-                                            value = VendorToolKit.낿(text);
+                                            value = LMAXToolKit.ConvertStrToDouble(text);
                                         } catch {
                                             value = 0.0;
                                         }
@@ -233,10 +233,10 @@ namespace LMAXVendor
                                     var orderIdMatch = orderIdRegex.Match(description);
                                     // When the description holds no order id, the charge is filed
                                     // under key 0.0.
-                                    double orderId = orderIdMatch.Success ? VendorToolKit.낿(orderIdMatch.Groups[a.w.낒냄()].Value) : 0.0;
+                                    double orderId = orderIdMatch.Success ? LMAXToolKit.ConvertStrToDouble(orderIdMatch.Groups[a.w.낒냄()].Value) : 0.0;
                                     // Charge amount is column 5 minus column 4, and an empty cell
                                     // counts as 0. With 5 = "" and 4 = "1.5" the amount is -1.5.
-                                    double amount = (string.IsNullOrEmpty(lines[rowIndex][5]) ? 0 : VendorToolKit.낿(lines[rowIndex][5])) - (string.IsNullOrEmpty(lines[rowIndex][4]) ? 0 : VendorToolKit.낿(lines[rowIndex][4]));
+                                    double amount = (string.IsNullOrEmpty(lines[rowIndex][5]) ? 0 : LMAXToolKit.ConvertStrToDouble(lines[rowIndex][5])) - (string.IsNullOrEmpty(lines[rowIndex][4]) ? 0 : LMAXToolKit.ConvertStrToDouble(lines[rowIndex][4]));
 
                                     if (!chargesBySymbol.TryGetValue(symbolName, out var symbolCharges)) {
                                         symbolCharges = new Dictionary<double, double>();
@@ -401,12 +401,12 @@ namespace LMAXVendor
                         // If the instrument is not found, the row ends without its two last charge
                         // cells and is shorter than the column list.
                         if (instrument != null) {
-                            double commission = VendorToolKit.낿(instrument, trades[i].LastQty, (decimal)trades[i].LastQty * trades[i].LastPx * instrument.Contract.ContractSize, (decimal)trades[i].LastQty);
+                            double commission = LMAXToolKit.CalculateCommission(instrument, trades[i].LastQty, (decimal)trades[i].LastQty * trades[i].LastPx * instrument.Contract.ContractSize, (decimal)trades[i].LastQty);
                             // The computed commission is negated, so it is shown as a cost.
                             commission *= -1;
 
                             row.AddCell(commission);
-                            row.AddCell(VendorToolKit.낿(chargesBySymbol, trades[i].OrderID, trades[i].LastQty));
+                            row.AddCell(LMAXToolKit.GetDepositCollateralRequirement(chargesBySymbol, trades[i].OrderID, trades[i].LastQty));
                         }
 
                     }
@@ -467,8 +467,8 @@ namespace LMAXVendor
                         continue;
 
                     string instrumentName = lines[rowIndex][7];
-                    double price = VendorToolKit.낿(lines[rowIndex][4].ToLower());
-                    double quantity = VendorToolKit.낿(lines[rowIndex][3].ToLower());
+                    double price = LMAXToolKit.ConvertStrToDouble(lines[rowIndex][4].ToLower());
+                    double quantity = LMAXToolKit.ConvertStrToDouble(lines[rowIndex][3].ToLower());
                     string orderId = lines[rowIndex][9];
 
                     Instrument instrument = client.GetInstrument(instrumentName.ToUpper());
@@ -495,11 +495,11 @@ namespace LMAXVendor
                             // Commission is computed on the absolute quantity, so sells are not
                             // negated twice. The charge lookup still receives the signed quantity.
                             double absQuantity = Math.Abs(quantity);
-                            double commission = VendorToolKit.낿(instrument, absQuantity, (decimal)absQuantity * (decimal)price * instrument.Contract.ContractSize, (decimal)absQuantity);
+                            double commission = LMAXToolKit.CalculateCommission(instrument, absQuantity, (decimal)absQuantity * (decimal)price * instrument.Contract.ContractSize, (decimal)absQuantity);
                             commission *= -1;
 
                             row.AddCell(commission);
-                            row.AddCell(VendorToolKit.낿(chargesBySymbol, orderId, quantity));
+                            row.AddCell(LMAXToolKit.GetDepositCollateralRequirement(chargesBySymbol, orderId, quantity));
                         }
 
                     }
@@ -550,9 +550,9 @@ namespace LMAXVendor
                         ReportRow row = new ReportRow();
 
                         string instrumentName = lines[rowIndex][3];
-                        double limitPrice = VendorToolKit.낿(lines[rowIndex][12]);
-                        double stopPrice = VendorToolKit.낿(lines[rowIndex][13]);
-                        double quantity = VendorToolKit.낿(lines[rowIndex][11].ToLower());
+                        double limitPrice = LMAXToolKit.ConvertStrToDouble(lines[rowIndex][12]);
+                        double stopPrice = LMAXToolKit.ConvertStrToDouble(lines[rowIndex][13]);
+                        double quantity = LMAXToolKit.ConvertStrToDouble(lines[rowIndex][11].ToLower());
                         string orderType = lines[rowIndex][10];
                         // The order type is overridden when it contains the marker text, or when
                         // both limit and stop prices are set and differ.

@@ -814,7 +814,7 @@ namespace LMAXVendor
                     }
                 }
                 
-                if (Shared.VendorToolKit.낿(instrument))
+                if (LMAXToolKit.IsUsesFixedCommission(instrument))
                 {
                     message.SymbolAdditionalInfo.Add(new AdditionalInfoItem
                             {
@@ -1005,7 +1005,7 @@ namespace LMAXVendor
                 return;
             }
 
-            DateTime timestamp = new DateTime(Shared.VendorToolKit.낿(orderBookEvent.Timestamp));
+            DateTime timestamp = new DateTime(LMAXToolKit.LMAXTicksToMicrosoftTicks(orderBookEvent.Timestamp));
 
             if (temp.IsLevelOneSubscribed)
             {
@@ -1076,7 +1076,7 @@ namespace LMAXVendor
                 return;
             }
 
-            DateTime timestamp = new DateTime(Shared.VendorToolKit.낿(orderBookEvent.Timestamp));
+            DateTime timestamp = new DateTime(LMAXToolKit.LMAXTicksToMicrosoftTicks(orderBookEvent.Timestamp));
 
             if (temp.IsAllLevelsSubscribed)
             {
@@ -1302,7 +1302,7 @@ namespace LMAXVendor
 
             string orderType = request.OrderTypeId;
 
-            Com.Lmax.Api.TimeInForce timeInForce = Shared.VendorToolKit.낿(request.TimeInForce);
+            Com.Lmax.Api.TimeInForce timeInForce = LMAXToolKit.ConvertToLMAXTimeInForce(request.TimeInForce);
             // The broker takes signed quantity, negative for sells, so selling 2 lots is sent as
             // -2.
             decimal quantity = (request.Side == Side.Sell ? -1 : 1) * (decimal)request.Quantity;
@@ -2015,14 +2015,14 @@ namespace LMAXVendor
                 // The take-profit order id is derived from the position id, so the same position
                 // always maps to the same synthetic order, and later events update or close that
                 // entry instead of adding a new one.
-                string tpOrderId = Shared.VendorToolKit.낭(messageOpenPosition.PositionId);
+                string tpOrderId = LMAXToolKit.CreateTakeProfit(messageOpenPosition.PositionId);
                 if (order_bid1.StopProfitOffset != null)
                 {
                     MessageOpenOrder tpOrder = new MessageOpenOrder(messageOpenPosition.SymbolId)
                     {
                         OrderId = tpOrderId,
                         OrderTypeId = a.w.낕(),
-                        Price = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)(order_bid1.StopProfitOffset.Value)),
+                        Price = LMAXToolKit.GetProfitLost(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)(order_bid1.StopProfitOffset.Value)),
                         PositionId = messageOpenPosition.PositionId,
                         AccountId = messageOpenPosition.AccountId,
                         Side = type,
@@ -2071,7 +2071,7 @@ namespace LMAXVendor
                             AccountId = messageOpenPosition.AccountId,
                             OrderTypeId = a.w.낕(),
                             Side = type,
-                            Price = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)close2SData.TakeProfitOffset.Value),
+                            Price = LMAXToolKit.GetProfitLost(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, (double)close2SData.TakeProfitOffset.Value),
                             PositionId = messageOpenPosition.PositionId,
                             TotalQuantity = Math.Abs(messageOpenPosition.Quantity),
                             TimeInForce = TimeInForce.GTC,
@@ -2089,14 +2089,14 @@ namespace LMAXVendor
 
                 // Same derivation as the take-profit id, using a different helper, so stop-loss
                 // and take-profit ids for one position do not collide.
-                string slOrderId = Shared.VendorToolKit.낒(messageOpenPosition.PositionId);
+                string slOrderId = LMAXToolKit.CreateStopLoss(messageOpenPosition.PositionId);
                 if (order_bid1.StopLossOffset != null)
                 {
                     MessageOpenOrder slOrder = new MessageOpenOrder(messageOpenPosition.SymbolId)
                                                     {
                                                         OrderId = slOrderId,
                                                         OrderTypeId = a.w.낢(),
-                                                        TriggerPrice = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)order_bid1.StopLossOffset.Value),
+                                                        TriggerPrice = LMAXToolKit.GetProfitLost(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)order_bid1.StopLossOffset.Value),
                                                         PositionId = messageOpenPosition.PositionId,
                                                         AccountId = messageOpenPosition.AccountId,
                                                         Side = type,
@@ -2142,7 +2142,7 @@ namespace LMAXVendor
                                                                       AccountId = messageOpenPosition.AccountId,
                                                                       OrderTypeId = a.w.낢(),
                                                                       Side = type,
-                                                                      TriggerPrice = Shared.VendorToolKit.낿(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)close2SData.StopLossOffset.Value),
+                                                                      TriggerPrice = LMAXToolKit.GetProfitLost(messageOpenPosition.Side, (double)messageOpenPosition.OpenPrice, -(double)close2SData.StopLossOffset.Value),
                                                                       PositionId = messageOpenPosition.PositionId,
                                                                       TotalQuantity = Math.Abs(messageOpenPosition.Quantity),
                                                                       TimeInForce = TimeInForce.GTC,
@@ -2182,7 +2182,7 @@ namespace LMAXVendor
                     if (!tempPositions.ContainsKey(tempPositionPair.Key))
                     {
                         MessageOpenPosition tempPosition = tempPositionPair.Value;
-                        MessageClosePosition cpm = Shared.VendorToolKit.낿(tempPosition);
+                        MessageClosePosition cpm = LMAXToolKit.GetClosePositionMessage(tempPosition);
                         this.PushMessage(cpm);
 
                         this.closedMarketOrders.Remove(cpm.PositionId);
@@ -2194,7 +2194,7 @@ namespace LMAXVendor
 
                             if (value != null && value.TakeProfitOffset != null)
                             {
-                                MessageCloseOrder closeMsgTp = new MessageCloseOrder { OrderId = Shared.VendorToolKit.낭(tempPosition.PositionId) };
+                                MessageCloseOrder closeMsgTp = new MessageCloseOrder { OrderId = LMAXToolKit.CreateTakeProfit(tempPosition.PositionId) };
 
                                 MessageOpenOrder tpOrder;
                                 this.openOrders.TryRemove(closeMsgTp.OrderId, out tpOrder);
@@ -2209,7 +2209,7 @@ namespace LMAXVendor
                                     TotalQuantity = Math.Abs(tempPosition.Quantity),
                                     TimeInForce = TimeInForce.GTC,
                                     Status = OrderStatus.Cancelled,
-                                    Price = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, (double)value.TakeProfitOffset.Value),
+                                    Price = LMAXToolKit.GetProfitLost(tempPosition.Side, tempPosition.OpenPrice, (double)value.TakeProfitOffset.Value),
                                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                 };
 
@@ -2218,7 +2218,7 @@ namespace LMAXVendor
                             }
                             if (value != null && value.StopLossOffset != null)
                             {
-                                MessageCloseOrder closeMsgSl = new MessageCloseOrder { OrderId = Shared.VendorToolKit.낒(tempPosition.PositionId) };
+                                MessageCloseOrder closeMsgSl = new MessageCloseOrder { OrderId = LMAXToolKit.CreateStopLoss(tempPosition.PositionId) };
 
                                 MessageOpenOrder slOrder;
                                 this.openOrders.TryRemove(closeMsgSl.OrderId, out slOrder);
@@ -2233,7 +2233,7 @@ namespace LMAXVendor
                                     TotalQuantity = Math.Abs(tempPosition.Quantity),
                                     TimeInForce = TimeInForce.GTC,
                                     Status = OrderStatus.Cancelled,
-                                    TriggerPrice = Shared.VendorToolKit.낿(tempPosition.Side, tempPosition.OpenPrice, -(double)value.StopLossOffset.Value),
+                                    TriggerPrice = LMAXToolKit.GetProfitLost(tempPosition.Side, tempPosition.OpenPrice, -(double)value.StopLossOffset.Value),
                                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                 };
 
@@ -2266,7 +2266,7 @@ namespace LMAXVendor
                 return;                                                // создаст новые или изменит существующие
             }
 
-            string orderTypeId = Shared.VendorToolKit.낿(order.OrderType);
+            string orderTypeId = LMAXToolKit.ConvertLmaxOrderTypeToPlatformOrderType(order.OrderType);
 
             // The first instruction id seen for an order is kept; Modify, Cancel and Place read
             // this map to turn a platform order or position id back into the broker instruction
@@ -2328,7 +2328,7 @@ namespace LMAXVendor
                     Side = type,
                     TotalQuantity = orderQty,
                     FilledQuantity = executedQty,
-                    TimeInForce = Shared.VendorToolKit.낿(order.TimeInForce),
+                    TimeInForce = LMAXToolKit.ConvertLMAXTimeInForceToPlatformTimeInForce(order.TimeInForce),
                     LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow,
                     Status = cancelledQty == 0 ? OrderStatus.Filled : OrderStatus.Cancelled
                 };
@@ -2368,7 +2368,7 @@ namespace LMAXVendor
                                                         Side = type,
                                                         TotalQuantity = orderQty - cancelledQty,
                                                         FilledQuantity = executedQty,
-                                                        TimeInForce = Shared.VendorToolKit.낿(order.TimeInForce),
+                                                        TimeInForce = LMAXToolKit.ConvertLMAXTimeInForceToPlatformTimeInForce(order.TimeInForce),
                                                         LastUpdateTime = Core.Instance.TimeUtils.DateTimeUtcNow
                                                     };
 
@@ -2455,7 +2455,7 @@ namespace LMAXVendor
 
             double executedQty = (double)Math.Abs(execution.Quantity);
 
-            string orderTypeId = Shared.VendorToolKit.낿(execution.Order.OrderType);
+            string orderTypeId = LMAXToolKit.ConvertLmaxOrderTypeToPlatformOrderType(execution.Order.OrderType);
 
             // Executions that cannot be mapped to a platform order type are dropped, except
             // settlement orders, which are reported as market trades.
@@ -2649,7 +2649,7 @@ namespace LMAXVendor
             // Gross PnL is the price difference times quantity times lot size, with the sign
             // flipped for sells: a buy of 2 lots of 100000 from 1.1000 to 1.1010 gives 200.
             decimal PositionPnl = ((decimal)closeP - ((decimal)parameters.OpenPrice)) * (decimal)parameters.Quantity * ((decimal)(isBuy ? 1 : -1)) * (decimal)parameters.Symbol.LotSize;
-            decimal fee = (decimal)Shared.VendorToolKit.낿(instrument, parameters.Quantity, (decimal)(parameters.Quantity * closeP) * instrument.Contract.ContractSize, (decimal)parameters.Quantity);
+            decimal fee = (decimal)LMAXToolKit.CalculateCommission(instrument, parameters.Quantity, (decimal)(parameters.Quantity * closeP) * instrument.Contract.ContractSize, (decimal)parameters.Quantity);
             fee *= -1;
 
             long leaveMultiplier = 1;
@@ -2752,7 +2752,7 @@ namespace LMAXVendor
                             {
                                 // Trades with no margin data keep a zero gross PnL and only their
                                 // fee; trades whose symbol is unknown are not pushed.
-                                double grossPnL = Shared.VendorToolKit.낿(marginPercents, t.OrderId, t.Quantity);
+                                double grossPnL = LMAXToolKit.GetDepositCollateralRequirement(marginPercents, t.OrderId, t.Quantity);
                                 if (grossPnL != 0)
                                 {
                                     t.NetPnl = new PnLItem() { Value = grossPnL + t.Fee.Value, AssetID = symbol.QuotingCurrencyAssetID };
