@@ -194,26 +194,4 @@ namespace 낗
         /// </summary>
         internal static readonly HashSet<string> SecondGroupCryptoInstruments = new HashSet<string>();
     }
-
-    /// <summary>The report builders (LMAXReport) under the names the vendor calls.</summary>
-    internal static class ReportBuilders
-    {
-        internal static Report 낿(ReportRequestParameters parameters, TradingSiteAccount loader, ICollection<MessageSymbol> symbols) =>
-            LMAXReport.BuildOrdersHistoryReport(parameters, loader, symbols);
-
-        internal static Report 낿(ReportRequestParameters parameters, TradingSiteAccount loader, out Dictionary<string, Dictionary<double, double>> chargesBySymbol, bool collectCharges) =>
-            LMAXReport.BuildAccountStatementReport(parameters, loader, out chargesBySymbol, collectCharges);
-
-        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, string accountName, Dictionary<string, Dictionary<double, double>> chargesBySymbol) =>
-            LMAXReport.BuildFixTradesReport(parameters, client, accountName, chargesBySymbol);
-
-        internal static Report 낿(ReportRequestParameters parameters, AccountSiteAccount tradesLoader, CultureInfo culture, string accountName, LmaxClient client, Dictionary<string, Dictionary<double, double>> chargesBySymbol) =>
-            LMAXReport.BuildCsvTradesReport(parameters, tradesLoader, culture, accountName, client, chargesBySymbol);
-
-        internal static Report 낿(ReportRequestParameters parameters, TradingSiteAccount loader, string accountName) =>
-            LMAXReport.BuildTradesExportReport(parameters, loader, accountName);
-
-        internal static Report 낿(ReportRequestParameters parameters, LmaxClient client, AccountSiteAccount tradesLoader, TradingSiteAccount loader, string accountName) =>
-            LMAXReport.BuildTradesReport(parameters, client, tradesLoader, loader, accountName);
-    }
 }

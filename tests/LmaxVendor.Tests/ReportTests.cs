@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer.Integration;
 namespace LmaxVendor.Tests;
 
 /// <summary>
-/// The vendor's report builders under the names GenerateReport calls (ReportBuilders), behind the integrity guard as the other
+/// The vendor's report builders (LMAXReport), as GenerateReport calls them, behind the integrity guard as the other
 /// tests: the Expense report of a connection without FIX sessions reads no FIX trades; over FIX it lists the broker's fills.
 /// The PnL, Margin and web Expense reports begin behind the browser window (no window here; the sites' addresses are
 /// hidden): the signed-in sites' pages are the broker's exports of the range asked (stubs/LmaxServer), their record and
@@ -35,7 +35,7 @@ public sealed class ReportTests
     public void ExpenseReport_IsBuiltWithTheChargeColumns()
     {
         var charges = new Dictionary<string, Dictionary<double, double>>();
-        Report report = 낗.ReportBuilders.낿(Request(3, DateTime.UtcNow.AddDays(-10), DateTime.UtcNow), fixture.Client, LmaxFixture.User, charges);
+        Report report = LMAXReport.BuildFixTradesReport(Request(3, DateTime.UtcNow.AddDays(-10), DateTime.UtcNow), fixture.Client, LmaxFixture.User, charges);
 
         Assert.NotNull(report);
         Assert.Equal(12, report.Columns.Count);
@@ -83,7 +83,7 @@ public sealed class ReportTests
         string orderId = Sell(client, "5001", 3m);
         DateTime from = DateTime.UtcNow.AddDays(-10), to = DateTime.UtcNow.AddMinutes(1);
 
-        Report report = 낗.ReportBuilders.낿(Request(3, from, to), client, LmaxFixture.User, null);
+        Report report = LMAXReport.BuildFixTradesReport(Request(3, from, to), client, LmaxFixture.User, null);
 
         var fills = fixture.Broker.FillsBetween(from, to);
         Assert.Contains(fills, f => f.Execution.Order.OrderId == orderId);
@@ -101,7 +101,7 @@ public sealed class ReportTests
         string orderId = Sell(client, "5101", 4m);
         DateTime from = DateTime.UtcNow.AddHours(-1), to = DateTime.UtcNow.AddMinutes(1);
 
-        Report report = 낗.ReportBuilders.낿(Request(99, from, to), client, new 낗.AccountSiteAccount(), new 낗.TradingSiteAccount(), LmaxFixture.User);
+        Report report = LMAXReport.BuildTradesReport(Request(99, from, to), client, new 낗.AccountSiteAccount(), new 낗.TradingSiteAccount(), LmaxFixture.User);
 
         Assert.Equal(12, report.Columns.Count);
         var row = report.Rows.Single(r => (string)r.Cells[6].Value == orderId);
@@ -169,7 +169,7 @@ public sealed class ReportTests
             VariableTickList = new List<VariableTick> { new VariableTick((double)i.OrderBook.PriceIncrement, 1.0) }
         }).ToList();
 
-        Report report = 낗.ReportBuilders.낿(Request(1, from, to), new BrokerSite(fixture.Broker), symbols);
+        Report report = LMAXReport.BuildOrdersHistoryReport(Request(1, from, to), new BrokerSite(fixture.Broker), symbols);
 
         var orders = fixture.Broker.OrdersBetween(from, to);
         Assert.Equal(new[] { "6101", "6102", "6103" }, orders.Select(o => o.Order.InstructionId));
@@ -191,7 +191,7 @@ public sealed class ReportTests
         var (from, to) = Range();
         Trade("620");
 
-        Report report = 낗.ReportBuilders.낿(Request(2, from, to), new BrokerSite(fixture.Broker), out var charges, false);
+        Report report = LMAXReport.BuildAccountStatementReport(Request(2, from, to), new BrokerSite(fixture.Broker), out var charges, false);
 
         var fills = fixture.Broker.FillsBetween(from, to);
         Assert.Equal(2, fills.Length);
@@ -212,7 +212,7 @@ public sealed class ReportTests
         Trade("630");
         fixture.Client.GetInstruments();
 
-        Report report = 낗.ReportBuilders.낿(Request(3, from, to), new BrokerAccountSite(fixture.Broker), new 낗.TradingSiteAccount().PageCultureInfo, LmaxFixture.User, fixture.Client, null);
+        Report report = LMAXReport.BuildCsvTradesReport(Request(3, from, to), new BrokerAccountSite(fixture.Broker), new 낗.TradingSiteAccount().PageCultureInfo, LmaxFixture.User, fixture.Client, null);
 
         var fills = fixture.Broker.FillsBetween(from, to);
         Assert.Equal(2, fills.Length);

@@ -1780,11 +1780,11 @@ namespace LMAXVendor
             switch (reportRequestParameters.ReportType.Id)
             {
                 case 1: // PnL 
-                    result = Shared.ReportBuilders.낿(reportRequestParameters, this.instrumentResolver, this.symbols.Values);
+                    result = LMAXReport.BuildOrdersHistoryReport(reportRequestParameters, this.instrumentResolver, this.symbols.Values);
                     break;
                 case 2: // Margin
                     Dictionary<string, Dictionary<double,double>> leverages;
-                    result = Shared.ReportBuilders.낿(
+                    result = LMAXReport.BuildAccountStatementReport(
                             reportRequestParameters,
                             this.instrumentResolver,
                             out leverages,
@@ -1792,12 +1792,12 @@ namespace LMAXVendor
                     break;
                 case 3:
                     result = this.lmaxClient.connectionType == LmaxClientConnectionType.NET_AND_FIX
-                                 ? Shared.ReportBuilders.낿(
+                                 ? LMAXReport.BuildFixTradesReport(
                                      reportRequestParameters,
                                      this.lmaxClient,
                                      this.login,
                                      null)
-                                 : Shared.ReportBuilders.낿(
+                                 : LMAXReport.BuildCsvTradesReport(
                                      reportRequestParameters,
                                      this.baOrdersWorker,
                                      this.instrumentResolver.PageCultureInfo,
@@ -1806,13 +1806,13 @@ namespace LMAXVendor
                                      null);
                     break;
                 case 98:
-                    result = Shared.ReportBuilders.낿(
+                    result = LMAXReport.BuildTradesExportReport(
                         reportRequestParameters,
                         this.instrumentResolver,
                         this.login);
                     break;
                 case 99:
-                    result = Shared.ReportBuilders.낿(
+                    result = LMAXReport.BuildTradesReport(
                         reportRequestParameters,
                         this.lmaxClient,
                         this.baOrdersWorker,
@@ -2741,7 +2741,7 @@ namespace LMAXVendor
 
                     Dictionary<string, Dictionary<double, double>> marginPercents;
 
-                    Shared.ReportBuilders.낿(req, this.instrumentResolver, out marginPercents, true);
+                    LMAXReport.BuildAccountStatementReport(req, this.instrumentResolver, out marginPercents, true);
 
                     if (marginPercents != null)
                     {
