@@ -1,4 +1,3 @@
-global using 낗넋 = MelviRio.OrdersAndBracketsResponse;
 global using TradingPlatform.BusinessLayer.Utils;
 global using ProtoProtocol;
 // The contract cache src/DxFeedTpProvider/MarketData/Symbols.cs names its client DxFeedClient: the wire client (its
@@ -51,7 +50,7 @@ namespace MelviRio
         {
         }
 
-        public bool VerifyResponse(OrdersAndBracketsResponse response) => this.낿(response);
+        public bool VerifyResponse(OrdersAndBracketsResponse response) => this.Accepts(response);
     }
 
     internal class NewOrderParams
@@ -109,8 +108,8 @@ namespace MelviRio
 namespace 낗
 {
     /// <summary>The check an order waiter makes on a reply before it takes it.</summary>
-    internal interface 낗낫
+    internal interface IResponseFilter
     {
-        bool 낿(MelviRio.OrdersAndBracketsResponse response);
+        bool Accepts(MelviRio.OrdersAndBracketsResponse response);
     }
 }

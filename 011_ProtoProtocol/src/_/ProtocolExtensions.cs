@@ -148,7 +148,7 @@ namespace 낗
     /// Accepts any response when no client id is set; otherwise it accepts a response that contains
     /// a bracket or order entry with the same client id.
     /// </summary>
-    internal class OrderResponseWaiter : ResponseWaiter<낗넋>, 낗낫
+    internal class OrderResponseWaiter : ResponseWaiter<MelviRio.OrdersAndBracketsResponse>, IResponseFilter
     {
         public int? SeqClientId { get; set; }
 
@@ -156,7 +156,7 @@ namespace 낗
         {
         }
 
-        public bool 낿(낗넋 response)
+        public bool Accepts(MelviRio.OrdersAndBracketsResponse response)
         {
             return !this.SeqClientId.HasValue
                 || response.BracketsInfos?.Any(IsMatch) == true
