@@ -15,7 +15,7 @@ internal static class SoldeZaConstant
     public const string CMOrderIdPrefix = "entry-";
     public const string CMExitOrderIdPrefix = "exit-";
 
-    public const string MarginPropertyKey = 넌.MarginSettingsHelper.IS_MARGIN;
+    public const string MarginPropertyKey = global::PrinoZo.Misc.MarginSettingsHelper.IS_MARGIN;
 
     public const string StopLimit = OrderType.StopLimit;
     public const string StopMarket = OrderType.Stop;

@@ -24,7 +24,7 @@ public class SoldeZaLimitOrderType : LimitOrderType
         // The margin checkbox is offered only when placing an order, not when modifying one.
         if (parameters.Type == RequestType.PlaceOrder)
         {
-            넌.MarginSettingsHelper.AddMarginSetting(result);
+            Misc.MarginSettingsHelper.AddMarginSetting(result);
         }
 
         return result;
@@ -34,7 +34,7 @@ public class SoldeZaLimitOrderType : LimitOrderType
     {
         // The margin check runs before the base checks, and a failure there is returned without
         // running them.
-        var marginCheck = 넌.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
+        var marginCheck = Misc.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
         if (marginCheck.State != ValidateState.Valid)
         {
             return marginCheck;

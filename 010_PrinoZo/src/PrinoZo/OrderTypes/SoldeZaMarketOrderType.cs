@@ -21,7 +21,7 @@ public class SoldeZaMarketOrderType : MarketOrderType
         var result = base.GetOrderSettings(parameters, formatSettings);
         // Unlike the limit type, the margin checkbox is added for every request type, including
         // modifications.
-        넌.MarginSettingsHelper.AddMarginSetting(result);
+        Misc.MarginSettingsHelper.AddMarginSetting(result);
 
         return result;
     }
@@ -29,7 +29,7 @@ public class SoldeZaMarketOrderType : MarketOrderType
     public override ValidateResult ValidateOrderRequestParameters(OrderRequestParameters parameters)
     {
         // A margin failure short-circuits the base validation.
-        var marginCheck = 넌.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
+        var marginCheck = Misc.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
         if (marginCheck.State != ValidateState.Valid)
         {
             return marginCheck;

@@ -19,7 +19,7 @@ public class SoldeZaStopLimitOrderType : StopLimitOrderType
     public override ValidateResult ValidateOrderRequestParameters(OrderRequestParameters parameters)
     {
         // Runs before the base checks and stops at the first failure.
-        var marginCheck = 넌.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
+        var marginCheck = Misc.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
         if (marginCheck.State != ValidateState.Valid)
         {
             return marginCheck;

@@ -18,7 +18,7 @@ public class SoldeZaStopOrderType : StopOrderType
     public override ValidateResult ValidateOrderRequestParameters(OrderRequestParameters parameters)
     {
         // Any margin failure is returned before the base validation runs.
-        var marginCheck = 넌.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
+        var marginCheck = Misc.MarginSettingsHelper.ValidateMargin(parameters, allowedMarginPairs);
         if (marginCheck.State != ValidateState.Valid)
         {
             return marginCheck;

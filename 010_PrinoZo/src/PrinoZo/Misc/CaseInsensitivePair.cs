@@ -1,4 +1,4 @@
-namespace 넌
+namespace PrinoZo.Misc
 {
     /// <summary>
     /// Two strings compared case-insensitively with the invariant culture, e.g. ("BTC","eur")

@@ -1,7 +1,7 @@
 using PrinoZo.Extensions;
 using TradingPlatform.BusinessLayer;
 
-namespace 넌
+namespace PrinoZo.Misc
 {
     internal static class MarginSettingsHelper
     {
