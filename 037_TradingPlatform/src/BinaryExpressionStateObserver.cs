@@ -9,9 +9,9 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
 {
     private readonly TradingPlatform.PresentationLayer.Plugins.Abstractions.Expressions.IBinaryExpression expression;
 
-    private 낙넏 leftValue;
+    private IValueSource leftValue;
 
-    private 낙넏 rightValue;
+    private IValueSource rightValue;
 
     private bool previousState;
 
@@ -169,7 +169,7 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
     /// The field is replaced by whatever CreateOperandValue returns, null included. It is
     /// subscribed only when not null.
     /// </summary>
-    private void CreateAndSubscribe(ref 낙넏 e, IExpressionOperand s)
+    private void CreateAndSubscribe(ref IValueSource e, IExpressionOperand s)
     {
         e = CreateOperandValue(s);
         if (e != null)
@@ -181,18 +181,18 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
     /// <summary>
     /// Handler attachment comes second, after the value's own parameterless start call.
     /// </summary>
-    private void Subscribe(낙넏 e)
+    private void Subscribe(IValueSource e)
     {
-        e.낿();
-        e.낿(new System.EventHandler(this.OnOperandValueChanged));
+        e.Initialize();
+        e.AddValueChangedHandler(new System.EventHandler(this.OnOperandValueChanged));
     }
 
     /// <summary>
     /// The handler is detached before disposal so that a disposed value cannot raise an evaluation.
     /// </summary>
-    private void Unsubscribe(낙넏 e)
+    private void Unsubscribe(IValueSource e)
     {
-        e.낒(new System.EventHandler(this.OnOperandValueChanged));
+        e.RemoveValueChangedHandler(new System.EventHandler(this.OnOperandValueChanged));
         e.Dispose();
     }
 
@@ -200,7 +200,7 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
     /// Maps an operand to a live value source. Returns null for unknown fields, for missing
     /// additional info, or for unsupported data types, so callers must accept null.
     /// </summary>
-    private static 낙넏 CreateOperandValue(IExpressionOperand e)
+    private static IValueSource CreateOperandValue(IExpressionOperand e)
     {
         if (e is SymbolOperand symbolOperand)
         {
@@ -215,123 +215,123 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
                 {
                     if (text == a.bt.냶냫())
                     {
-                        return new 낙냪<double>(currentSymbol) { QuoteToValue = quote => quote.Bid };
+                        return new SymbolValueSource<double>(currentSymbol) { QuoteToValue = quote => quote.Bid };
                     }
                     if (text == a.bt.넉())
                     {
-                        return new 낙냪<double>(currentSymbol) { QuoteToValue = quote => quote.BidSize };
+                        return new SymbolValueSource<double>(currentSymbol) { QuoteToValue = quote => quote.BidSize };
                     }
                     if (text == a.bt.냶넀())
                     {
-                        return new 낙냪<double>(currentSymbol) { QuoteToValue = quote => quote.Ask };
+                        return new SymbolValueSource<double>(currentSymbol) { QuoteToValue = quote => quote.Ask };
                     }
                     if (text == a.bt.냶낥())
                     {
-                        return new 낙냪<double>(currentSymbol) { QuoteToValue = quote => quote.AskSize };
+                        return new SymbolValueSource<double>(currentSymbol) { QuoteToValue = quote => quote.AskSize };
                     }
                     if (text == a.bt.냶낼())
                     {
-                        return new 낙냪<double>(currentSymbol) { LastToValue = last => last.Price };
+                        return new SymbolValueSource<double>(currentSymbol) { LastToValue = last => last.Price };
                     }
                     if (text == a.bt.냶낝())
                     {
-                        return new 낙냪<double>(currentSymbol) { LastToValue = last => last.Size };
+                        return new SymbolValueSource<double>(currentSymbol) { LastToValue = last => last.Size };
                     }
                     if (text == a.bt.냶낪())
                     {
-                        return new 낙냪<double>(currentSymbol) { MarkToValue = mark => mark.Price };
+                        return new SymbolValueSource<double>(currentSymbol) { MarkToValue = mark => mark.Price };
                     }
                     if (text == a.bt.냶낹())
                     {
-                        return new 낙냪<double>(currentSymbol) { MarkToValue = mark => mark.Size };
+                        return new SymbolValueSource<double>(currentSymbol) { MarkToValue = mark => mark.Size };
                     }
                     if (text == a.bt.냶냓())
                     {
                         // Spread is read from the symbol and not from the quote argument. The
                         // quote update only serves as the trigger to re-read it.
-                        return new 낙냪<double>(currentSymbol) { QuoteToValue = quote => currentSymbol.Spread };
+                        return new SymbolValueSource<double>(currentSymbol) { QuoteToValue = quote => currentSymbol.Spread };
                     }
                     if (text == a.bt.냶내())
                     {
-                        return new 낙냪<double>(currentSymbol) { QuoteToValue = quote => currentSymbol.SpreadPercentage };
+                        return new SymbolValueSource<double>(currentSymbol) { QuoteToValue = quote => currentSymbol.SpreadPercentage };
                     }
                     if (text == a.bt.냶냷())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.Change };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.Change };
                     }
                     if (text == a.bt.냶낯())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.ChangePercentage };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.ChangePercentage };
                     }
                     if (text == a.bt.냶냥())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.Open };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.Open };
                     }
                     if (text == a.bt.냶냽())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.High };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.High };
                     }
                     if (text == a.bt.냶냹())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.Low };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.Low };
                     }
                     if (text == a.bt.냶냛())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.PreviousClose };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.PreviousClose };
                     }
                     if (text == a.bt.냶넂())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.PrevSettlementPrice };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.PrevSettlementPrice };
                     }
                     if (text == a.bt.냶냌())
                     {
                         // Two triggers are set here: trade updates read the symbol's running
                         // total, and day-bar updates read the bar's own value.
-                        return new 낙냪<double>(currentSymbol) { LastToValue = last => currentSymbol.Volume, DayBarToValue = dayBar => dayBar.Volume };
+                        return new SymbolValueSource<double>(currentSymbol) { LastToValue = last => currentSymbol.Volume, DayBarToValue = dayBar => dayBar.Volume };
                     }
                     if (text == a.bt.냶냏())
                     {
-                        return new 낙냪<double>(currentSymbol) { LastToValue = last => currentSymbol.QuoteAssetVolume, DayBarToValue = dayBar => dayBar.QuoteAssetVolume };
+                        return new SymbolValueSource<double>(currentSymbol) { LastToValue = last => currentSymbol.QuoteAssetVolume, DayBarToValue = dayBar => dayBar.QuoteAssetVolume };
                     }
                     if (text == a.bt.냶널())
                     {
-                        return new 낙냪<double>(currentSymbol) { LastToValue = last => last.OpenInterest, DayBarToValue = dayBar => dayBar.OpenInterest };
+                        return new SymbolValueSource<double>(currentSymbol) { LastToValue = last => last.OpenInterest, DayBarToValue = dayBar => dayBar.OpenInterest };
                     }
                     if (text == a.bt.냶냢())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.FundingRate };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.FundingRate };
                     }
                     if (text == a.bt.냶냊())
                     {
-                        return new 낙냪<double>(currentSymbol) { LastToValue = last => currentSymbol.Trades, DayBarToValue = dayBar => dayBar.Trades };
+                        return new SymbolValueSource<double>(currentSymbol) { LastToValue = last => currentSymbol.Trades, DayBarToValue = dayBar => dayBar.Trades };
                     }
                     if (text == a.bt.냶넅())
                     {
-                        return new 낙냪<double>(currentSymbol) { QuoteToValue = quote => currentSymbol.Ticks, DayBarToValue = dayBar => dayBar.Ticks };
+                        return new SymbolValueSource<double>(currentSymbol) { QuoteToValue = quote => currentSymbol.Ticks, DayBarToValue = dayBar => dayBar.Ticks };
                     }
                     if (text == a.bt.냶나())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.AverageTradedPrice };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => dayBar.AverageTradedPrice };
                     }
                     if (text == a.bt.냶낧())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetRangeValue() };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetRangeValue() };
                     }
                     if (text == a.bt.냶낱())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetTickRange() };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetTickRange() };
                     }
                     if (text == a.bt.냶냑())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetRange() };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetRange() };
                     }
                     if (text == a.bt.냶냙())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetChangeValue() };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetChangeValue() };
                     }
                     if (text == a.bt.냶냲())
                     {
-                        return new 낙냪<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetTickChange() };
+                        return new SymbolValueSource<double>(currentSymbol) { DayBarToValue = dayBar => currentSymbol.GetTickChange() };
                     }
                 }
                 // A fixed field that matches none of the known names, or a null field, yields no
@@ -346,11 +346,11 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
             // comparison compare like with like. An unlisted type yields null.
             return item.DataType switch
             {
-                TradingPlatform.BusinessLayer.ComparingType.String => new 낙넁<Symbol, string>(currentSymbol, symbolOperand.Field),
-                TradingPlatform.BusinessLayer.ComparingType.Int => new 낙넁<Symbol, int>(currentSymbol, symbolOperand.Field),
-                TradingPlatform.BusinessLayer.ComparingType.Double => new 낙넁<Symbol, double>(currentSymbol, symbolOperand.Field),
-                TradingPlatform.BusinessLayer.ComparingType.Long => new 낙넁<Symbol, long>(currentSymbol, symbolOperand.Field),
-                TradingPlatform.BusinessLayer.ComparingType.DateTime => new 낙넁<Symbol, DateTime>(currentSymbol, symbolOperand.Field),
+                TradingPlatform.BusinessLayer.ComparingType.String => new AdditionalInfoValueSource<Symbol, string>(currentSymbol, symbolOperand.Field),
+                TradingPlatform.BusinessLayer.ComparingType.Int => new AdditionalInfoValueSource<Symbol, int>(currentSymbol, symbolOperand.Field),
+                TradingPlatform.BusinessLayer.ComparingType.Double => new AdditionalInfoValueSource<Symbol, double>(currentSymbol, symbolOperand.Field),
+                TradingPlatform.BusinessLayer.ComparingType.Long => new AdditionalInfoValueSource<Symbol, long>(currentSymbol, symbolOperand.Field),
+                TradingPlatform.BusinessLayer.ComparingType.DateTime => new AdditionalInfoValueSource<Symbol, DateTime>(currentSymbol, symbolOperand.Field),
                 _ => null,
             };
         }
@@ -363,7 +363,7 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
                 // Only one fixed account field is supported. Every other fixed field yields null.
                 if (field == a.bt.냶넍())
                 {
-                    return new 낙냇(accountOperand.CurrentAccount);
+                    return new AccountBalanceValueSource(accountOperand.CurrentAccount);
                 }
                 return null;
             }
@@ -373,11 +373,11 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
             }
             return item2.DataType switch
             {
-                TradingPlatform.BusinessLayer.ComparingType.String => new 낙넁<Account, string>(accountOperand.CurrentAccount, field),
-                TradingPlatform.BusinessLayer.ComparingType.Int => new 낙넁<Account, int>(accountOperand.CurrentAccount, field),
-                TradingPlatform.BusinessLayer.ComparingType.Double => new 낙넁<Account, double>(accountOperand.CurrentAccount, field),
-                TradingPlatform.BusinessLayer.ComparingType.Long => new 낙넁<Account, long>(accountOperand.CurrentAccount, field),
-                TradingPlatform.BusinessLayer.ComparingType.DateTime => new 낙넁<Account, DateTime>(accountOperand.CurrentAccount, field),
+                TradingPlatform.BusinessLayer.ComparingType.String => new AdditionalInfoValueSource<Account, string>(accountOperand.CurrentAccount, field),
+                TradingPlatform.BusinessLayer.ComparingType.Int => new AdditionalInfoValueSource<Account, int>(accountOperand.CurrentAccount, field),
+                TradingPlatform.BusinessLayer.ComparingType.Double => new AdditionalInfoValueSource<Account, double>(accountOperand.CurrentAccount, field),
+                TradingPlatform.BusinessLayer.ComparingType.Long => new AdditionalInfoValueSource<Account, long>(accountOperand.CurrentAccount, field),
+                TradingPlatform.BusinessLayer.ComparingType.DateTime => new AdditionalInfoValueSource<Account, DateTime>(accountOperand.CurrentAccount, field),
                 _ => null,
             };
         }
@@ -385,11 +385,11 @@ internal class BinaryExpressionStateObserver : IDisposable, TradingPlatform.Busi
         // an evaluation.
         if (e is CustomDoubleOperand customDoubleOperand)
         {
-            return new 낙낲(customDoubleOperand.Value);
+            return new FixedValueSource(customDoubleOperand.Value);
         }
         if (e is CustomIntegerOperand customIntegerOperand)
         {
-            return new 낙낲(customIntegerOperand.Value);
+            return new FixedValueSource(customIntegerOperand.Value);
         }
         return null;
     }

@@ -4,19 +4,19 @@ using TradingPlatform.PresentationLayer.Plugins.Abstractions.CustomActions.Model
 
 namespace 낙
 {
-    // The alert monitors' base under its hidden name, as the AlertsManager and SimpleAlertMonitor call it (defined
-    // nowhere in the sources). Its readable twin is AlertMonitors.AlertMonitorBase, which holds the logic (conditions,
-    // actions, settings, factory); this joins the hidden names to it.
-    internal abstract class 낙냵 : AlertMonitors.AlertMonitorBase
+    // The alert monitors' base as the AlertsManager and SimpleAlertMonitor call it (defined nowhere in the sources).
+    // Its twin AlertMonitors.AlertMonitorBase holds the logic (conditions, actions, settings, factory); this joins
+    // the callers' names to it.
+    internal abstract class AlertMonitor : AlertMonitors.AlertMonitorBase
     {
         /// <summary>Creates the monitor of that kind (AlertMonitorBase.Create).</summary>
-        internal static 낙냵 낿(AlertMonitorType type) => (낙냵)Create(type);
+        internal static AlertMonitor CreateMonitor(AlertMonitorType type) => (AlertMonitor)Create(type);
 
         /// <summary>Restores a saved monitor (AlertMonitorBase.Create); null when the settings carry no type.</summary>
-        internal static 낙냵 낿(IList<SettingItem> settings) => (낙냵)Create(settings);
+        internal static AlertMonitor CreateMonitor(IList<SettingItem> settings) => (AlertMonitor)Create(settings);
 
         /// <summary>Applies the parameters the monitor was created or edited with.</summary>
-        internal void 낿(AlertMonitorParameters parameters, EntityLifecycle lifecycle) => ApplyParameters(parameters, lifecycle);
+        internal void SetParameters(AlertMonitorParameters parameters, EntityLifecycle lifecycle) => ApplyParameters(parameters, lifecycle);
 
         /// <summary>The kinds' hook (PriceAlertMonitor_Simple adds its description); the base applies the parameters.</summary>
         internal virtual void ApplyParameters(AlertMonitorParameters parameters, EntityLifecycle lifecycle) => Apply(parameters, lifecycle);
@@ -31,7 +31,7 @@ namespace TradingPlatform.PresentationLayer.ExpressionAlert.Monitor
     {
     }
 
-    internal abstract class AdvancedAlertMonitorBase : 낙.낙냵
+    internal abstract class AdvancedAlertMonitorBase : 낙.AlertMonitor
     {
     }
 }

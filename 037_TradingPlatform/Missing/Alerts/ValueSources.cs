@@ -4,11 +4,11 @@ using TradingPlatform.PresentationLayer.ExpressionAlert.Monitor;
 
 namespace 낙
 {
-    // The value sources BinaryExpressionStateObserver builds for an expression's operands, under their hidden names
-    // (defined nowhere in the sources); each joins a readable source of the part.
+    // The value sources BinaryExpressionStateObserver builds for an expression's operands (defined nowhere in the
+    // sources); each joins a readable source of the part.
 
     /// <summary>A value source: its previous and current value and an event when they change.</summary>
-    internal interface 낙넏 : IDisposable
+    internal interface IValueSource : IDisposable
     {
         IComparable PreviousValue { get; }
 
@@ -17,51 +17,51 @@ namespace 낙
         event EventHandler OnValueChanged;
 
         /// <summary>Starts following the value.</summary>
-        void 낿();
+        void Initialize();
     }
 
-    internal static class 낙넏Events
+    internal static class ValueSourceEvents
     {
         /// <summary>Adds a handler of the value's changes.</summary>
-        public static void 낿(this 낙넏 source, EventHandler handler) => source.OnValueChanged += handler;
+        public static void AddValueChangedHandler(this IValueSource source, EventHandler handler) => source.OnValueChanged += handler;
 
         /// <summary>Removes a handler of the value's changes.</summary>
-        public static void 낒(this 낙넏 source, EventHandler handler) => source.OnValueChanged -= handler;
+        public static void RemoveValueChangedHandler(this IValueSource source, EventHandler handler) => source.OnValueChanged -= handler;
     }
 
     /// <summary>A value read from a symbol's quotes, trades, marks or day bars (SymbolRecord_AlertMonitor).</summary>
-    internal class 낙냪<T> : SymbolRecord_AlertMonitor<T> where T : IComparable
+    internal class SymbolValueSource<T> : SymbolRecord_AlertMonitor<T> where T : IComparable
     {
-        public 낙냪(Symbol symbol)
+        public SymbolValueSource(Symbol symbol)
             : base(symbol)
         {
         }
     }
 
     /// <summary>A value of an entity's additional info field (AdditionalInfoEntityDataSource).</summary>
-    internal class 낙넁<TEntity, T> : AdditionalInfoEntityDataSource<TEntity, T>
+    internal class AdditionalInfoValueSource<TEntity, T> : AdditionalInfoEntityDataSource<TEntity, T>
         where TEntity : IAdditionalInfoEntity, IUpdatableNotifierEntity<TEntity>
         where T : IComparable
     {
-        public 낙넁(TEntity entity, string field)
+        public AdditionalInfoValueSource(TEntity entity, string field)
             : base(entity, field)
         {
         }
     }
 
     /// <summary>An account's balance (AccountBalanceDataSource).</summary>
-    internal class 낙냇 : AccountBalanceDataSource
+    internal class AccountBalanceValueSource : AccountBalanceDataSource
     {
-        public 낙냇(Account account)
+        public AccountBalanceValueSource(Account account)
             : base(account)
         {
         }
     }
 
     /// <summary>A constant (FixedValueDataSource).</summary>
-    internal class 낙낲 : FixedValueDataSource
+    internal class FixedValueSource : FixedValueDataSource
     {
-        public 낙낲(IComparable value)
+        public FixedValueSource(IComparable value)
             : base(value)
         {
         }
@@ -76,9 +76,9 @@ namespace TradingPlatform.PresentationLayer.ExpressionAlert.Monitor
     /// </summary>
     internal abstract class SimpleEntity_AlertMonitor<T> : 낙.ValueDataSource<T> where T : IComparable
     {
-        public override void 낿()
+        public override void Initialize()
         {
-            base.낿();
+            base.Initialize();
             Configure();
         }
 

@@ -24,11 +24,11 @@ namespace 낙
         }
 
         /// <inheritdoc/>
-        public override void 낿()
+        public override void Initialize()
         {
-            base.낿();
+            base.Initialize();
 
-            // Changes are tracked only after 낿 is called; a source that is never initialised never
+            // Changes are tracked only after Initialize is called; a source that is never initialised never
             // reports anything.
             if (account != null)
                 account.Updated += OnAccountUpdated;

@@ -24,9 +24,9 @@ namespace 낙
 
         }
 
-        public override void 낿()
+        public override void Initialize()
         {
-            base.낿();
+            base.Initialize();
 
             if (entity != null)
                 entity.Updated += OnEntityUpdated;

@@ -6,7 +6,7 @@ namespace 낙
     /// <summary>
     /// Source that doesn't provide any updates on value and have a constant value.
     /// </summary>
-    internal class FixedValueDataSource : 낙넏, IDisposable
+    internal class FixedValueDataSource : IValueSource, IDisposable
     {
         /// <inheritdoc/>
         public IComparable PreviousValue => previousValue;
@@ -42,7 +42,7 @@ namespace 낙
         }
 
         /// <inheritdoc/>
-        public void 낿()
+        public void Initialize()
         {
             // nothing
         }

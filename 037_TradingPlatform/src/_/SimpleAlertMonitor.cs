@@ -10,7 +10,7 @@ namespace 낙
     /// Base for monitors whose notification and sound options are kept in their notification and
     /// sound custom actions rather than in fields of their own.
     /// </summary>
-    internal abstract class SimpleAlertMonitor : 낙냵, ISimpleAlertMonitor
+    internal abstract class SimpleAlertMonitor : AlertMonitor, ISimpleAlertMonitor
     {
         /// <inheritdoc/>
         public bool IsSendNotificationEnabled

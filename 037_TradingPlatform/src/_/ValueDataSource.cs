@@ -7,7 +7,7 @@ namespace 낙
     /// Base class for value source that provides a storage and events to propagate it.
     /// </summary>
     /// <typeparam name="T">Type of value to store.</typeparam>
-    internal abstract class ValueDataSource<T> : 낙넏, IDisposable
+    internal abstract class ValueDataSource<T> : IValueSource, IDisposable
         where T : IComparable
     {
         /// <inheritdoc/>
@@ -22,7 +22,7 @@ namespace 낙
         public event EventHandler<ValueChangedEventArgs<T>> OnValueChanged;
 
         /// <inheritdoc/>
-        event EventHandler 낙넏.OnValueChanged
+        event EventHandler IValueSource.OnValueChanged
         {
             // Each call rebinds the handler's own methods and targets, and delegates with the same
             // method and target compare equal, so remove still finds the one added.
@@ -60,7 +60,7 @@ namespace 낙
         }
 
         /// <inheritdoc/>
-        public virtual void 낿()
+        public virtual void Initialize()
         {
         }
 

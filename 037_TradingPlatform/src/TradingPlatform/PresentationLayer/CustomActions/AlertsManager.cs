@@ -15,7 +15,7 @@ namespace TradingPlatform.PresentationLayer.CustomActions
         /// <summary>
         /// Dictionary for storing alerts by their IDs.
         /// </summary>
-        private readonly Dictionary<string, 낙.낙냵> alerts;
+        private readonly Dictionary<string, 낙.AlertMonitor> alerts;
 
         /// <summary>
         /// Lock object for thread safety.
@@ -37,7 +37,7 @@ namespace TradingPlatform.PresentationLayer.CustomActions
         /// </summary>
         public AlertsManager()
         {
-            alerts = new Dictionary<string, 낙.낙냵>();
+            alerts = new Dictionary<string, 낙.AlertMonitor>();
             syncRoot = new object();
         }
 
@@ -86,8 +86,8 @@ namespace TradingPlatform.PresentationLayer.CustomActions
 
             // The concrete monitor type is chosen from the requested alert monitor type before any
             // parameters are applied.
-            var alert = 낙.낙냵.낿(parameters.AlertMonitorType);
-            alert.낿(parameters, EntityLifecycle.Created);
+            var alert = 낙.AlertMonitor.CreateMonitor(parameters.AlertMonitorType);
+            alert.SetParameters(parameters, EntityLifecycle.Created);
             // The manager subscribes so that an executed alert whose after-execution action is
             // Delete removes itself.
             alert.Updated += OnAlertMonitorUpdated;
@@ -114,7 +114,7 @@ namespace TradingPlatform.PresentationLayer.CustomActions
             if (parameters.Actions == null)
                 throw new ArgumentNullException(nameof(parameters.Actions));
 
-            낙.낙냵 alert;
+            낙.AlertMonitor alert;
 
             lock (syncRoot)
             {
@@ -124,7 +124,7 @@ namespace TradingPlatform.PresentationLayer.CustomActions
                     throw new InvalidOperationException("Alert monitor that should be updated was not found in storage. Id: " + alertMonitorId);
             }
 
-            alert.낿(parameters, EntityLifecycle.Updated);
+            alert.SetParameters(parameters, EntityLifecycle.Updated);
 
             OnUpdated(EntityLifecycle.Updated, alert);
         }
@@ -132,7 +132,7 @@ namespace TradingPlatform.PresentationLayer.CustomActions
         /// <inheritdoc/>
         public void Delete(string alertMonitorId)
         {
-            낙.낙냵 alert;
+            낙.AlertMonitor alert;
 
             lock (syncRoot)
             {
@@ -231,7 +231,7 @@ namespace TradingPlatform.PresentationLayer.CustomActions
                             // Restored alerts get an Updated subscription but raise no Created
                             // event, unlike alerts made through Create; a duplicate id makes Add
                             // throw.
-                            var item = 낙.낙냵.낿(alert);
+                            var item = 낙.AlertMonitor.CreateMonitor(alert);
                             item.Updated += OnAlertMonitorUpdated;
 
                             lock (syncRoot)
