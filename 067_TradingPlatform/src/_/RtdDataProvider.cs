@@ -2,6 +2,9 @@ using System;
 using System.Collections.Concurrent;
 using System.Linq;
 using TradingPlatform.RTD;
+using TradingPlatform.RTD.Internal;
+using TradingPlatform.RTD.Server;
+using EasyRTD.Servers.DataType;
 using TradingPlatform.RTD.Protocol;
 using TradingPlatform.BusinessLayer;
 using Protocol = TradingPlatform.RTD.Protocol;
@@ -56,7 +59,7 @@ namespace 낿
             switch (providerType) {
                 case 낖.낒:
                     // A missing second string becomes empty instead of null.
-                    return new 냛(message.TopicId, sendMessage, message.Strings.ElementAtOrDefault(1) ?? string.Empty);
+                    return new ExchangesSubscription(message.TopicId, sendMessage, message.Strings.ElementAtOrDefault(1) ?? string.Empty);
 
                 case 낖.넌: {
                     string symbolId = message.Strings.ElementAtOrDefault(1);
@@ -70,7 +73,7 @@ namespace 낿
                     string parameter1 = message.Strings.ElementAtOrDefault(2);
                     string parameter2 = message.Strings.ElementAtOrDefault(3);
 
-                    return new 냢(message.TopicId, sendMessage, symbolId, parameter1, parameter2);
+                    return new SymbolSubscription(message.TopicId, sendMessage, symbolId, parameter1, parameter2);
                 }
                 case 낖.냶: {
                     string symbolId = message.Strings.ElementAtOrDefault(1);
@@ -97,25 +100,25 @@ namespace 낿
                     // the exception after the switch.
                     switch (field) {
                         case 낖.냂:
-                            return new 냨(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new BidDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냣:
-                            return new 냺(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new BidSizeDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냭:
-                            return new 냰(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new AskDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.넎:
-                            return new 넆(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new AskSizeDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냤:
-                            return new 냈(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new LastDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냕:
-                            return new 낛(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new LastSizeDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냀:
-                            return new 냔(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new LastDateTimeDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냼:
                             return new VolumeProvider(message.TopicId, sendMessage, symbolId, connectionName);
@@ -136,16 +139,16 @@ namespace 낿
                             return new SpreadPercentageProvider(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냴:
-                            return new 냒(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new ChangeDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냘:
-                            return new 넇(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new ChangePercentageDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.냡:
                             return new OpenPriceProvider(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.낙:
-                            return new 낳(message.TopicId, sendMessage, symbolId, connectionName);
+                            return new HighDataTopic(message.TopicId, sendMessage, symbolId, connectionName);
 
                         case 낖.너:
                             return new LowPriceProvider(message.TopicId, sendMessage, symbolId, connectionName);
@@ -159,22 +162,22 @@ namespace 낿
                         // These six share one provider type and differ only by the constant passed
                         // as the last argument.
                         case 낖.낺:
-                            return new 널(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼냯);
+                            return new GreekDataTopic(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼냯);
 
                         case 낖.냄:
-                            return new 널(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼냬);
+                            return new GreekDataTopic(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼냬);
 
                         case 낖.냋:
-                            return new 널(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼납);
+                            return new GreekDataTopic(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼납);
 
                         case 낖.낟:
-                            return new 널(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼낷);
+                            return new GreekDataTopic(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼낷);
 
                         case 낖.낗:
-                            return new 널(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼냂);
+                            return new GreekDataTopic(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼냂);
 
                         case 낖.난:
-                            return new 널(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼낤);
+                            return new GreekDataTopic(message.TopicId, sendMessage, symbolId, connectionName, 낖.냼낤);
                     }
                     throw new ArgumentException(낖.낚 + field + 낖.냸);
                 }
@@ -219,15 +222,15 @@ namespace 낿
                             return new BidLevelSizeProvider(message.TopicId, sendMessage, symbolId, level, connectionName);
 
                         case 낖.냭:
-                            return new 냫(message.TopicId, sendMessage, symbolId, level, connectionName);
+                            return new AskLevelPriceDataTopic(message.TopicId, sendMessage, symbolId, level, connectionName);
 
                         case 낖.넎:
-                            return new 넀(message.TopicId, sendMessage, symbolId, level, connectionName);
+                            return new AskLevelSizeDataTopic(message.TopicId, sendMessage, symbolId, level, connectionName);
                     }
                     throw new ArgumentException(낖.낚 + field + 낖.냸);
                 }
                 case 낖.낰: {
-                    return new 냊(message.TopicId, sendMessage);
+                    return new AccountsSubscription(message.TopicId, sendMessage);
                 }
                 case 낖.냯: {
                     string id = message.Strings.ElementAtOrDefault(1);
@@ -238,7 +241,7 @@ namespace 낿
                     string parameter1 = message.Strings.ElementAtOrDefault(2);
                     string parameter2 = message.Strings.ElementAtOrDefault(3);
 
-                    return new 냌(message.TopicId, sendMessage, id, parameter1, parameter2);
+                    return new AccountSubscription(message.TopicId, sendMessage, id, parameter1, parameter2);
                 }
                 case 낖.낭: {
                     string symbolId = message.Strings.ElementAtOrDefault(1);
@@ -258,7 +261,7 @@ namespace 낿
                     if (ForbiddenConnectionNames.Contains(connectionName)) {
                         throw new ArgumentException(낖.낤 + connectionName);
                     }
-                    return new 냙(message.TopicId, sendMessage, symbolId, parameter1, parameter2, parameter3, parameter4, parameter5, connectionName);
+                    return new AdditionalDataSubscription(message.TopicId, sendMessage, symbolId, parameter1, parameter2, parameter3, parameter4, parameter5, connectionName);
                 }
                 case 낖.냬: {
                     // The second string is not read here; the table key is taken from the third.
@@ -279,7 +282,7 @@ namespace 낿
                     if (string.IsNullOrEmpty(columnText) || !int.TryParse(columnText, out int column)) {
                         throw new ArgumentException(낖.냚);
                     }
-                    return new 냲(message.TopicId, sendMessage, row, column, providerKey);
+                    return new TableCellTopic(message.TopicId, sendMessage, row, column, providerKey);
                 }
                 case 낖.낣:
                     return new 낧(message.TopicId, sendMessage);
