@@ -2,7 +2,7 @@ using EasyRTD.Servers.DataType;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.RTD.Protocol;
-using 낿;
+using RtdProviders;
 
 namespace RTD.Tests;
 

@@ -2,7 +2,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 using TradingPlatform.RTD;
 using TradingPlatform.RTD.Protocol;
-using 낿;
+using RtdProviders;
 
 namespace RTD.Tests;
 

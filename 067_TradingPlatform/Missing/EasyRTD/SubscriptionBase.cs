@@ -1,11 +1,11 @@
 // The EasyRTD subscriptions' bases (absent), written from their callers: RtdDataProvider.Create makes the
-// subscriptions as its topics (Missing/_/Joins.cs), so they stand on its provider base under the names they use.
+// subscriptions as its topics (Missing/Providers/Joins.cs), so they stand on its provider base under the names they use.
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.RTD.Protocol;
 
 namespace EasyRTD.Servers.DataType;
 
-internal abstract class SubscriptionBase : 낿.RtdDataProviderBase
+internal abstract class SubscriptionBase : RtdProviders.RtdDataProviderBase
 {
     protected SubscriptionBase(int topicId, Action<RtdMessageDataBase> onDataUpdate)
         : base(topicId, onDataUpdate)

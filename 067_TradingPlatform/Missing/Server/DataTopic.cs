@@ -1,11 +1,11 @@
 // The base of the Server generation's symbol topics (absent), written from its callers (SymbolDataTopic<T>): the
-// part's provider base RtdDataProviderBase (src/_) under the names they use; the sender is dropped on Dispose.
+// part's provider base RtdDataProviderBase (src/RtdProviders) under the names they use; the sender is dropped on Dispose.
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.RTD.Protocol;
 
 namespace TradingPlatform.RTD.Server;
 
-internal abstract class DataTopic : 낿.RtdDataProviderBase
+internal abstract class DataTopic : RtdProviders.RtdDataProviderBase
 {
     protected Action<RtdMessageDataBase> messageSender;
 

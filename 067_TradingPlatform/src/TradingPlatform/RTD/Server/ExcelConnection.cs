@@ -132,7 +132,7 @@ internal sealed class ExcelConnection : IDisposable
 				else
 				{
 					string kind = connectMsg.Strings.ElementAtOrDefault(0);
-					string connectionName = connectMsg.Strings.ElementAtOrDefault(kind == 낿.낖.냎 ? 4 : kind == 낿.낖.낭 ? 7 : 3);
+					string connectionName = connectMsg.Strings.ElementAtOrDefault(kind == RtdProviders.낖.냎 ? 4 : kind == RtdProviders.낖.낭 ? 7 : 3);
 					if (!string.IsNullOrEmpty(connectionName))
 					{
 						if (!topicsByConnection.TryGetValue(connectionName, out var connectionTopics))

@@ -4,7 +4,7 @@
 // GreekDataTopic (널) are GreekType's members in their order, as the six fields stand in the factory.
 using TradingPlatform.RTD.Server;
 
-namespace 낿;
+namespace RtdProviders;
 
 internal static class 낖
 {

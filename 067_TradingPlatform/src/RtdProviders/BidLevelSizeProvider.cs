@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using TradingPlatform.RTD.Protocol;
 
-namespace 낿
+namespace RtdProviders
 {
 
     /// <summary>

@@ -7,7 +7,7 @@ using TradingPlatform.RTD.Protocol;
 using TradingPlatform.BusinessLayer;
 using Protocol = TradingPlatform.RTD.Protocol;
 
-namespace 낿
+namespace RtdProviders
 {
     /// <summary>
     /// Reports the bid price at one aggregated order-book depth, counted from zero.

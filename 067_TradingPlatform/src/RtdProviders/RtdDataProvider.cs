@@ -9,7 +9,7 @@ using TradingPlatform.RTD.Protocol;
 using TradingPlatform.BusinessLayer;
 using Protocol = TradingPlatform.RTD.Protocol;
 
-namespace 낿
+namespace RtdProviders
 {
     /// <summary>
     /// Provides the base implementation for real-time data (RTD) providers that respond to topic-based data

@@ -6,7 +6,7 @@ using TradingPlatform.BusinessLayer;
 using Protocol = TradingPlatform.RTD.Protocol;
 using TradingPlatform.BusinessLayer.Options;
 
-namespace 낿
+namespace RtdProviders
 {
 	/// <summary>
 	/// Base for option-derived values that refresh on quotes and price through one pricing model.

@@ -8,7 +8,7 @@ using TradingPlatform.RTD.Protocol;
 using TradingPlatform.BusinessLayer;
 using Protocol = TradingPlatform.RTD.Protocol;
 
-namespace 낿
+namespace RtdProviders
 {
     /// <summary>
     /// Adds a cancellation source that lives as long as the provider and ends on disposal.

@@ -1,7 +1,7 @@
 using System;
 using TradingPlatform.RTD.Protocol;
 
-namespace 낿
+namespace RtdProviders
 {
 
 	/// <summary>
