@@ -1,18 +1,18 @@
 namespace 냯
 {
     /// <summary>The local port (channel) a request is written to; written from its callers in IQFeedSocket/Request.</summary>
-    internal enum 냯넁 { 낔냳, 낔냉, 낔냍, 낔냰, 낔냺, 낔넋, 낔넆, 낔냨 }
+    internal enum SocketChannel { Level1, Lookup, 낔냍, Chains, SecondaryLookup, Level2, Admin, 낔냨 }
 
     /// <summary>The kind of answer a lookup request gets; written from its callers.</summary>
-    internal enum 냯냟 { 낔낞, 낔냅, 낔냙, 낔냲, 낔넂, 낔넅 }
+    internal enum LookupResponseType { Codes, TradeConditions, FutureChain, Markets, SecurityTypes, OptionChain }
 }
 
 namespace Requests
 {
-    /// <summary>The local port (channel) a request is written to, named form of 냯넁.</summary>
+    /// <summary>The local port (channel) a request is written to; the request classes' counterpart of 냯.SocketChannel.</summary>
     internal enum FeedSocketType { Level1, Level2, Lookup, Admin, News }
 
-    /// <summary>The kind of answer a request gets, named form of 냯냟.</summary>
+    /// <summary>The kind of answer a request gets; the request classes' counterpart of 냯.LookupResponseType.</summary>
     internal enum FeedResponseType { SymbolSearch, Ticks, IntervalBars, PeriodBars, NewsHeadlines, NewsList, NewsStory, AdminData }
 }
 

@@ -2,7 +2,7 @@ namespace IQFeedVendor.IQFeedApi
 {
     using 냯;
 
-    /// <summary>The local port an IQStream opens; the named form of 냯넁 (written from IQStream/IQAdminStream).</summary>
+    /// <summary>The local port an IQStream opens; its counterpart in SocketChannel (written from IQStream/IQAdminStream).</summary>
     internal enum IQPort
     {
         Level1,
@@ -19,10 +19,10 @@ namespace IQFeedVendor.IQFeedApi
     {
         public IQSocket(IQPort port) : base(port switch
         {
-            IQPort.Level1 => 냯넁.낔냳,
-            IQPort.Lookup => 냯넁.낔냉,
-            IQPort.Level2 => 냯넁.낔넋,
-            _ => 냯넁.낔넆
+            IQPort.Level1 => SocketChannel.Level1,
+            IQPort.Lookup => SocketChannel.Lookup,
+            IQPort.Level2 => SocketChannel.Level2,
+            _ => SocketChannel.Admin
         })
         {
         }

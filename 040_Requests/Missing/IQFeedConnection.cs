@@ -35,12 +35,12 @@ namespace IQFeedVendor
         private readonly object handlersLock = new();
         private readonly List<Action<BaseClientLibraryMessage>> handlers = new();
         private readonly ConcurrentDictionary<long, object> pending = new();
-        private readonly Dictionary<냯넁, IQFeedSocket> sockets = new();
+        private readonly Dictionary<SocketChannel, IQFeedSocket> sockets = new();
         private IQFeedProcessManager processManager;
 
         public IQFeedConnection()
         {
-            foreach (var type in new[] { 냯넁.낔냳, 냯넁.낔냉, 냯넁.낔넋, 냯넁.낔넆 })
+            foreach (var type in new[] { SocketChannel.Level1, SocketChannel.Lookup, SocketChannel.Level2, SocketChannel.Admin })
             {
                 var socket = new IQFeedSocket(type);
                 var channel = type;
@@ -49,7 +49,7 @@ namespace IQFeedVendor
             }
         }
 
-        public bool Connected => sockets[냯넁.낔냳].Connected && sockets[냯넁.낔냉].Connected && sockets[냯넁.낔넋].Connected;
+        public bool Connected => sockets[SocketChannel.Level1].Connected && sockets[SocketChannel.Lookup].Connected && sockets[SocketChannel.Level2].Connected;
 
         public void AddMessageHandler(Action<BaseClientLibraryMessage> handler)
         {
@@ -88,15 +88,15 @@ namespace IQFeedVendor
             AddMessageHandler(OnStatus);
             try
             {
-                var admin = sockets[냯넁.낔넆];
+                var admin = sockets[SocketChannel.Admin];
                 if (admin.Connect())
                     admin.Send(new AdminCommandRequest().RawData);
 
-                if (!sockets[냯넁.낔냳].Connect())
+                if (!sockets[SocketChannel.Level1].Connect())
                     throw new Exception(a.g.낞());
-                if (!sockets[냯넁.낔넋].Connect())
+                if (!sockets[SocketChannel.Level2].Connect())
                     throw new Exception(a.g.낮());
-                if (!sockets[냯넁.낔냉].Connect())
+                if (!sockets[SocketChannel.Lookup].Connect())
                     throw new Exception(a.g.낒낿());
 
                 if (admin.Connected)
@@ -144,21 +144,21 @@ namespace IQFeedVendor
             }
         }
 
-        private void Send(냯넁 type, string line)
+        private void Send(SocketChannel type, string line)
         {
             // The lookup family (chains, secondary lookup) shares the lookup port.
-            if (type is 냯넁.낔냍 or 냯넁.낔냰 or 냯넁.낔냺 or 냯넁.낔냨)
-                type = 냯넁.낔냉;
+            if (type is SocketChannel.낔냍 or SocketChannel.Chains or SocketChannel.SecondaryLookup or SocketChannel.낔냨)
+                type = SocketChannel.Lookup;
 
             sockets[type].Send(line);
         }
 
-        private static 냯넁 Channel(FeedSocketType type) => type switch
+        private static SocketChannel Channel(FeedSocketType type) => type switch
         {
-            FeedSocketType.Level1 => 냯넁.낔냳,
-            FeedSocketType.Level2 => 냯넁.낔넋,
-            FeedSocketType.Admin => 냯넁.낔넆,
-            _ => 냯넁.낔냉
+            FeedSocketType.Level1 => SocketChannel.Level1,
+            FeedSocketType.Level2 => SocketChannel.Level2,
+            FeedSocketType.Admin => SocketChannel.Admin,
+            _ => SocketChannel.Lookup
         };
 
         private void Raise(BaseClientLibraryMessage message)
@@ -171,15 +171,15 @@ namespace IQFeedVendor
                 handler(message);
         }
 
-        private void OnLine(냯넁 channel, string[] fields)
+        private void OnLine(SocketChannel channel, string[] fields)
         {
             if (fields.Length == 0)
                 return;
 
             var message = channel switch
             {
-                냯넁.낔넆 => ParseAdmin(fields),
-                냯넁.낔냉 => ParseReply(fields),
+                SocketChannel.Admin => ParseAdmin(fields),
+                SocketChannel.Lookup => ParseReply(fields),
                 _ => ParseStream(fields)
             };
 

@@ -33,7 +33,7 @@ namespace 냯
             }
         }
 
-        public IQFeedSocket(냯넁 TCPSocketType)
+        public IQFeedSocket(SocketChannel TCPSocketType)
         {
             var ipAddress = IPAddress.Parse(IQFeedEndpoints.Host ?? a.g.낒냶());
             int port = IQFeedEndpoints.Resolve(GetPort(TCPSocketType));
@@ -205,31 +205,31 @@ namespace 냯
         /// Several request types share port 9100 and differ only in which request is written to the
         /// channel.
         /// </summary>
-        private int GetPort(냯넁 TCPSocketType)
+        private int GetPort(SocketChannel TCPSocketType)
         {
             int port;
             switch (TCPSocketType)
             {
-                case 냯넁.낔냳:
+                case SocketChannel.Level1:
                     port = 5009;
                     break;
 
-                case 냯넁.낔냍:
-                case 냯넁.낔냉:
-                case 냯넁.낔냰:
-                case 냯넁.낔냺:
+                case SocketChannel.낔냍:
+                case SocketChannel.Lookup:
+                case SocketChannel.Chains:
+                case SocketChannel.SecondaryLookup:
                     port = 9100;
                     break;
 
-                case 냯넁.낔넋:
+                case SocketChannel.Level2:
                     port = 9200;
                     break;
 
-                case 냯넁.낔넆:
+                case SocketChannel.Admin:
                     port = 9300;
                     break;
 
-                case 냯넁.낔냨:
+                case SocketChannel.낔냨:
                     port = 9400;
                     break;
 

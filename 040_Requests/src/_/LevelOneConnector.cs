@@ -62,16 +62,16 @@ namespace 냯
         {
             adminSocket = new 냯냗();
             adminSocket.UpdateReceived += OnUpdate;
-            chainsSocket = new 냯넊(냯넁.낔냰);
+            chainsSocket = new 냯넊(SocketChannel.Chains);
             chainsSocket.UpdateReceived += OnUpdate;
             levelOneSocket = new 냯냿();
             levelOneSocket.UpdateReceived += OnUpdate;
             levelTwoSocket = new 냯낫();
             levelTwoSocket.UpdateReceived += OnUpdate;
-            lookupSocket = new 냯넊(냯넁.낔냍);
+            lookupSocket = new 냯넊(SocketChannel.낔냍);
             lookupSocket.UpdateReceived += OnUpdate;
             requestSockets = new ConcurrentDictionary<long, 냯넊>();
-            secondaryLookupSocket = new 냯넊(냯넁.낔냺);
+            secondaryLookupSocket = new 냯넊(SocketChannel.SecondaryLookup);
             secondaryLookupSocket.UpdateReceived += OnUpdate;
         }
 
@@ -176,21 +176,21 @@ namespace 냯
         {
             switch (Request.SocketType)
             {
-                case 냯넁.낔냳:
+                case SocketChannel.Level1:
                     levelOneSocket.낿(Request);
                     break;
 
-                case 냯넁.낔넋:
+                case SocketChannel.Level2:
                     levelTwoSocket.낿(Request);
                     break;
 
-                case 냯넁.낔냍:
+                case SocketChannel.낔냍:
                     lookupSocket.낿(Request);
                     break;
 
                 // A repeated request id reuses the existing channel and the request is not sent
                 // again.
-                case 냯넁.낔냉:
+                case SocketChannel.Lookup:
                 {
                     if (!(Request is LookupRequest lookupRequest))
                     {
@@ -200,7 +200,7 @@ namespace 냯
                     {
                         // The channel is stored and subscribed before it connects and sends, so an
                         // answer that arrives at once still finds the map entry and handler.
-                        socketBufferTask = new 냯넊(냯넁.낔냉);
+                        socketBufferTask = new 냯넊(SocketChannel.Lookup);
                         requestSockets[lookupRequest.RequestId] = socketBufferTask;
                         socketBufferTask.UpdateReceived += OnLookupUpdate;
                         socketBufferTask.낿();
@@ -208,15 +208,15 @@ namespace 냯
                     }
                     break;
                 }
-                case 냯넁.낔냰:
+                case SocketChannel.Chains:
                     chainsSocket.낿(Request);
                     break;
 
-                case 냯넁.낔넆:
+                case SocketChannel.Admin:
                     adminSocket.낿(Request);
                     break;
 
-                case 냯넁.낔냺:
+                case SocketChannel.SecondaryLookup:
                     secondaryLookupSocket.낿(Request);
                     break;
 

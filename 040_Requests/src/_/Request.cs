@@ -6,14 +6,14 @@ namespace 냯
     /// </summary>
     internal abstract class IQFeedRequest
     {
-        public abstract 냯넁 SocketType { get; }
+        public abstract SocketChannel SocketType { get; }
 
         public abstract string RawData { get; }
     }
 
     internal abstract class LookupRequest : IQFeedRequest
     {
-        public abstract 냯냟 ResponceType { get; }
+        public abstract LookupResponseType ResponceType { get; }
 
         /// <summary>
         /// The id is part of the line sent and is also used to route the answer back to the lookup
@@ -28,14 +28,14 @@ namespace 냯
 
         public override string RawData => a.g.낒날() + string.Join(a.g.낒남(), FieldNames);
 
-        public override 냯넁 SocketType => 냯넁.낔냳;
+        public override SocketChannel SocketType => SocketChannel.Level1;
     }
 
     internal class AdminCommandRequest : IQFeedRequest
     {
         public override string RawData => a.g.낒낺();
 
-        public override 냯넁 SocketType => 냯넁.낔넆;
+        public override SocketChannel SocketType => SocketChannel.Admin;
     }
 
     internal abstract class ChainRequest : LookupRequest
@@ -52,19 +52,19 @@ namespace 냯
         /// </summary>
         public int? NearMonths { get; set; }
 
-        public override 냯넁 SocketType => 냯넁.낔냰;
+        public override SocketChannel SocketType => SocketChannel.Chains;
     }
 
     internal class FutureChainRequest : ChainRequest
     {
-        public override 냯냟 ResponceType => 냯냟.낔냙;
+        public override LookupResponseType ResponceType => LookupResponseType.FutureChain;
 
         public override string RawData => $"{a.g.낭냪()}{Symbol}{a.g.낒남()}{MonthCodes}{a.g.낒남()}{Years}{a.g.낒남()}{NearMonths}{a.g.낒남()}{RequestId}";
     }
 
     internal class SpreadChainRequest : ChainRequest
     {
-        public override 냯냟 ResponceType => 냯냟.낔냙;
+        public override LookupResponseType ResponceType => LookupResponseType.FutureChain;
 
         public override string RawData => $"{a.g.낭냟()}{Symbol}{a.g.낒남()}{MonthCodes}{a.g.낒남()}{Years}{a.g.낒남()}{NearMonths}{a.g.낒남()}{RequestId}";
     }
@@ -73,7 +73,7 @@ namespace 냯
     {
         public string PutsCalls { get; set; }
 
-        public override 냯냟 ResponceType => 냯냟.낔넅;
+        public override LookupResponseType ResponceType => LookupResponseType.OptionChain;
 
         public override string RawData => $"{a.g.낭넑()}{Symbol}{a.g.낒남()}{PutsCalls}{a.g.낒남()}{MonthCodes}{a.g.낒남()}{Years}{a.g.낒남()}{NearMonths}{a.g.낒남()}{RequestId}";
     }
@@ -90,7 +90,7 @@ namespace 냯
 
         public string IncludeNonStandardOptions { get; set; }
 
-        public override 냯냟 ResponceType => 냯냟.낔넅;
+        public override LookupResponseType ResponceType => LookupResponseType.OptionChain;
 
         /// <summary>
         /// The field order differs from the other chains: years are left out, filters come after
@@ -103,14 +103,14 @@ namespace 냯
     {
         public string SearchString { get; set; }
 
-        public override 냯넁 SocketType => 냯넁.낔냉;
+        public override SocketChannel SocketType => SocketChannel.Lookup;
     }
 
     internal class MarketsLookupRequest : LookupRequest
     {
-        public override 냯넁 SocketType => 냯넁.낔냉;
+        public override SocketChannel SocketType => SocketChannel.Lookup;
 
-        public override 냯냟 ResponceType => 냯냟.낔냲;
+        public override LookupResponseType ResponceType => LookupResponseType.Markets;
 
         /// <summary>
         /// The format string puts the command prefix ahead of the request id, even though the id is
@@ -121,27 +121,27 @@ namespace 냯
 
     internal class SecurityTypesLookupRequest : LookupRequest
     {
-        public override 냯넁 SocketType => 냯넁.낔냉;
+        public override SocketChannel SocketType => SocketChannel.Lookup;
 
-        public override 냯냟 ResponceType => 냯냟.낔넂;
+        public override LookupResponseType ResponceType => LookupResponseType.SecurityTypes;
 
         public override string RawData => string.Format("{1}{0}", RequestId, a.g.낭낰());
     }
 
     internal class TradeConditionsLookupRequest : LookupRequest
     {
-        public override 냯넁 SocketType => 냯넁.낔냉;
+        public override SocketChannel SocketType => SocketChannel.Lookup;
 
-        public override 냯냟 ResponceType => 냯냟.낔냅;
+        public override LookupResponseType ResponceType => LookupResponseType.TradeConditions;
 
         public override string RawData => string.Format("{1}{0}", RequestId, a.g.낭낣());
     }
 
     internal class CodesLookupRequest : LookupRequest
     {
-        public override 냯넁 SocketType => 냯넁.낔냉;
+        public override SocketChannel SocketType => SocketChannel.Lookup;
 
-        public override 냯냟 ResponceType => 냯냟.낔낞;
+        public override LookupResponseType ResponceType => LookupResponseType.Codes;
 
         public override string RawData => string.Format("{1}{0}", RequestId, a.g.낭냯());
     }
