@@ -1,5 +1,5 @@
 using Requests;
-using 냯;
+using IQFeedClient;
 
 namespace IQFeedVendor
 {

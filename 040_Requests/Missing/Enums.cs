@@ -1,4 +1,4 @@
-namespace 냯
+namespace IQFeedClient
 {
     /// <summary>The local port (channel) a request is written to; written from its callers in IQFeedSocket/Request.</summary>
     internal enum SocketChannel { Level1, Lookup, 낔냍, Chains, SecondaryLookup, Level2, Admin, 낔냨 }
@@ -9,10 +9,10 @@ namespace 냯
 
 namespace Requests
 {
-    /// <summary>The local port (channel) a request is written to; the request classes' counterpart of 냯.SocketChannel.</summary>
+    /// <summary>The local port (channel) a request is written to; the request classes' counterpart of IQFeedClient.SocketChannel.</summary>
     internal enum FeedSocketType { Level1, Level2, Lookup, Admin, News }
 
-    /// <summary>The kind of answer a request gets; the request classes' counterpart of 냯.LookupResponseType.</summary>
+    /// <summary>The kind of answer a request gets; the request classes' counterpart of IQFeedClient.LookupResponseType.</summary>
     internal enum FeedResponseType { SymbolSearch, Ticks, IntervalBars, PeriodBars, NewsHeadlines, NewsList, NewsStory, AdminData }
 }
 

@@ -1,6 +1,6 @@
 namespace IQFeedVendor.IQFeedApi
 {
-    using 냯;
+    using IQFeedClient;
 
     /// <summary>The local port an IQStream opens; its counterpart in SocketChannel (written from IQStream/IQAdminStream).</summary>
     internal enum IQPort
@@ -28,7 +28,7 @@ namespace IQFeedVendor.IQFeedApi
         }
     }
 
-    /// <summary>A line IQStream writes: the named form of 냯.IQFeedRequest.</summary>
+    /// <summary>A line IQStream writes: the named form of IQFeedClient.IQFeedRequest.</summary>
     internal abstract class IQRequest : IQFeedRequest
     {
     }

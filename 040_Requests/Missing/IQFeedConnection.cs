@@ -3,7 +3,7 @@ using System.Globalization;
 using IQFeedVendor.IQFeedApi;
 using Requests;
 using TradingPlatform.BusinessLayer;
-using 냯;
+using IQFeedClient;
 
 namespace IQFeedVendor
 {

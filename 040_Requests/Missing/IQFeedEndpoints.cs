@@ -1,4 +1,4 @@
-namespace 냯
+namespace IQFeedClient
 {
     /// <summary>
     /// Where IQFeedSocket connects: the host (hidden in the string table) and the port per channel. Left null they keep

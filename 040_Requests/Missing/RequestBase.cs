@@ -1,7 +1,7 @@
 namespace Requests
 {
     /// <summary>
-    /// Base of the named request classes (the named form of 냯.LookupRequest): the channel, the answer kind, the line
+    /// Base of the named request classes (the named form of IQFeedClient.LookupRequest): the channel, the answer kind, the line
     /// to write and the id that routes the answer back. Written from its subclasses.
     /// </summary>
     internal abstract class RequestBase
@@ -15,7 +15,7 @@ namespace Requests
         public long RequestId { get; set; }
     }
 
-    /// <summary>A command that gets no answer of its own (watch/unwatch); named form of 냯.IQFeedRequest.</summary>
+    /// <summary>A command that gets no answer of its own (watch/unwatch); named form of IQFeedClient.IQFeedRequest.</summary>
     internal abstract class CommandRequest
     {
         public abstract FeedSocketType SocketType { get; }

@@ -3,7 +3,7 @@ using IQFeedServer;
 using IQFeedVendor;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
-using 냯;
+using IQFeedClient;
 using IQVendor = IQFeedVendor.IQFeedVendor;
 
 namespace IQFeedVendor.Tests;

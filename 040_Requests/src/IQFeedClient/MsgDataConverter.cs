@@ -1,4 +1,4 @@
-namespace 냯
+namespace IQFeedClient
 {
     using System;
     using System.Globalization;

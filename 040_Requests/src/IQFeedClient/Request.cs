@@ -1,4 +1,4 @@
-namespace 냯
+namespace IQFeedClient
 {
     /// <summary>
     /// Each request states which channel carries it and the exact line to write; the socket adds
