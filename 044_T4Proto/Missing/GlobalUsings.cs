@@ -2,13 +2,6 @@
 global using MarketDataPriceLevel = 낷.Quote;
 global using MarketDataSessionStanding = 낷.DailyStatistics;
 global using TradingPlatform.BusinessLayer.Utils;
-// The chart reply's bar (src/_/ChartResponse.cs) is the vendor's Candle.
-global using 낷냼 = LorneRix.Models.Candle;
-// Its other series are the part's chart models: the open interests, the settlements and the market mode changes (a
-// market's time-stamped record, which the part names a closing record).
-global using 낷냮 = LorneRix.Models.Interest;
-global using 낷냴 = LorneRix.Models.Settlement;
-global using 낷넄 = LorneRix.Models.ClosingRecord;
 // The vendor's names for the account stream's order, position and trade: the part's own classes in src/_.
 global using ValvatixOrderResponse = 낷.BrokerOrder;
 global using ValvatixPosition = 낷.BrokerPosition;
@@ -21,7 +14,3 @@ global using ValvatixSearchSymbol = LorneRix.API.REST.Contracts.MarketSummary;
 global using ValvatixAccountSummary = LorneRix.AccountInfo;
 // An orders page's order (OrdersPage's OrderDto) is the part's REST order record.
 global using OrderDto = LorneRix.Models.OrderStatus;
-// The hidden names src/_'s classes call: their symbol (with its id builder 낿), their converters, OrderStorage's order.
-global using 낷남 = LorneRix.API.REST.Contracts.MarketDefinition;
-global using 낷낤 = LorneRix.ValvatixTypeConverters;
-global using 낷낓 = 낷.BrokerOrder;

@@ -2,7 +2,7 @@
 // items its account stream keeps (find by id, put, take out, list).
 namespace 낷;
 
-internal interface 낷냭<T0>
+internal interface IItemStorage<T0>
 {
     bool 낿(string key, out T0 item);
 

@@ -1,6 +1,7 @@
 using TradingPlatform.BusinessLayer;
 using LorneRix;
-using static 낷.낷냤;
+using LorneRix.API.REST.Contracts;
+using static 낷.Placeholders;
 
 namespace 낷;
 
@@ -8,7 +9,7 @@ namespace 낷;
 /// Order state, filled from order routing updates.
 /// Supports granular updates via WriteFromUpdate() overloads for Full, Status, and Trade events.
 /// </summary>
-internal class BrokerOrder : 낷냸
+internal class BrokerOrder : BrokerItem
 {
     public string AccountId { get; set; }
     public string OrderId { get; set; }
@@ -42,7 +43,7 @@ internal class BrokerOrder : 낷냸
     /// </summary>
     internal void WriteFromUpdate(T4Proto.V1.Orderrouting.OrderUpdate order)
     {
-        var symbolId = 낷남.낿(order.ExchangeId, order.ContractId, order.MarketId);
+        var symbolId = MarketDefinition.낿(order.ExchangeId, order.ContractId, order.MarketId);
 
         AccountId = order.AccountId;
         OrderId = order.UniqueId;
@@ -51,8 +52,8 @@ internal class BrokerOrder : 낷냸
         // only from status or trade updates.
         LinkedOrders = Utilize(order.OrdersLinked);
         SymbolId = symbolId;
-        OrderStatus = 낷낤.낿(order.Status, order.Change);
-        OrderTypeId = 낷낤.낿(order.PriceType);
+        OrderStatus = ValvatixTypeConverters.낿(order.Status, order.Change);
+        OrderTypeId = ValvatixTypeConverters.낿(order.PriceType);
         Side = order.BuySell == T4Proto.V1.Common.BuySell.Buy ? Side.Buy : Side.Sell;
         TotalQuantity = order.CurrentVolume;
         FilledQuantity = order.TotalFillVolume;
@@ -64,7 +65,7 @@ internal class BrokerOrder : 낷냸
         // OriginalStatus keeps the raw enum name so IsHistorical can compare it with the
         // placeholder.
         OriginalStatus = order.Status.ToString();
-        TimeInForce = 낷낤.낿(order.TimeType);
+        TimeInForce = ValvatixTypeConverters.낿(order.TimeType);
         Tag = order.Tag;
     }
 
@@ -75,7 +76,7 @@ internal class BrokerOrder : 낷냸
     {
         // Status updates leave fill volume, price, side and symbol untouched, so they rely on an
         // earlier full update for those fields.
-        OrderStatus = 낷낤.낿(order.Status, order.Change);
+        OrderStatus = ValvatixTypeConverters.낿(order.Status, order.Change);
         TotalQuantity = order.CurrentVolume;
         LastUpdateTime = ValvatixTimeUtil.ProtobufTimestampToUTC(order.Time);
         LimitPrice = ValvatixConverters.ToDecimal(order.CurrentLimitPrice) is { } lp ? (double)lp : (double?)null;
@@ -89,7 +90,7 @@ internal class BrokerOrder : 낷냸
     internal void WriteFromUpdate(T4Proto.V1.Orderrouting.OrderUpdateTrade order)
     {
         // Trade updates leave limit, stop and total volume as they were.
-        OrderStatus = 낷낤.낿(order.Status, order.Change);
+        OrderStatus = ValvatixTypeConverters.낿(order.Status, order.Change);
         FilledQuantity = order.TotalFillVolume;
         LastUpdateTime = ValvatixTimeUtil.ProtobufTimestampToUTC(order.Time);
         // The null-forgiving cast throws InvalidOperationException if the trade carries no

@@ -1,12 +1,13 @@
 using TradingPlatform.BusinessLayer;
 using LorneRix;
+using LorneRix.API.REST.Contracts;
 
 namespace 낷;
 
 /// <summary>
 /// Open position data from account position messages.
 /// </summary>
-internal class BrokerPosition : 낷냸
+internal class BrokerPosition : BrokerItem
 {
     public string PositionId => GetPositionId(AccountId, SymbolId);
     public string AccountId { get; set; }
@@ -30,7 +31,7 @@ internal class BrokerPosition : 낷냸
         var netPosition = position.Buys - position.Sells;
 
         AccountId = position.AccountId;
-        SymbolId = 낷남.낿(
+        SymbolId = MarketDefinition.낿(
             position.ExchangeId,
             position.ContractId,
             position.MarketId);

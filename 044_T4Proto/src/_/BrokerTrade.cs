@@ -2,7 +2,7 @@ using TradingPlatform.BusinessLayer;
 
 namespace 낷;
 
-internal class BrokerTrade : 낷냸
+internal class BrokerTrade : BrokerItem
 {
     /// <summary>
     /// Trade and order share one id, so several fills of one order give trades with the same

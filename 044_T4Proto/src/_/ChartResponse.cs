@@ -1,5 +1,6 @@
 using System;
 using LorneRix.API.REST.Models;
+using LorneRix.Models;
 
 namespace 낷;
 
@@ -15,15 +16,15 @@ internal class ChartResponse
 
     private string activeMarketValue;
 
-    private 낷냼[] barsValue;
+    private Candle[] barsValue;
 
     private Marketdefinition[] marketDefinitionsValue;
 
-    private 낷넄[] modeChangesValue;
+    private ClosingRecord[] modeChangesValue;
 
-    private 낷냮[] openInterestsValue;
+    private Interest[] openInterestsValue;
 
-    private 낷냴[] settlementsValue;
+    private Settlement[] settlementsValue;
 
     /// <summary>
     /// The trade date range bounds the returned bars and related series.
@@ -64,7 +65,7 @@ internal class ChartResponse
         }
     }
 
-    public 낷냼[] bars
+    public Candle[] bars
     {
         get
         {
@@ -88,7 +89,7 @@ internal class ChartResponse
         }
     }
 
-    public 낷넄[] modeChanges
+    public ClosingRecord[] modeChanges
     {
         get
         {
@@ -100,7 +101,7 @@ internal class ChartResponse
         }
     }
 
-    public 낷냮[] openInterests
+    public Interest[] openInterests
     {
         get
         {
@@ -112,7 +113,7 @@ internal class ChartResponse
         }
     }
 
-    public 낷냴[] settlements
+    public Settlement[] settlements
     {
         get
         {

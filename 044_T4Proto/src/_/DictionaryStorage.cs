@@ -3,7 +3,7 @@ namespace 낷;
 /// <summary>
 /// Thread-safe keyed store where a later write under the same key replaces the earlier one.
 /// </summary>
-internal class DictionaryStorage<T0> : 낷냭<T0>
+internal class DictionaryStorage<T0> : IItemStorage<T0>
 {
     protected readonly System.Collections.Concurrent.ConcurrentDictionary<string, T0> items;
 

@@ -4,10 +4,10 @@ namespace 낷;
 /// Keeps orders in two maps: settled orders and live orders held back while buffering, until
 /// FlushBuffer groups them into entry, take-profit and stop-loss sets.
 /// </summary>
-internal class OrderStorage : 낷냭<낷낓>
+internal class OrderStorage : IItemStorage<BrokerOrder>
 {
-    private readonly System.Collections.Concurrent.ConcurrentDictionary<string, 낷낓> orders;
-    private readonly System.Collections.Concurrent.ConcurrentDictionary<string, 낷낓> bufferedOrders;
+    private readonly System.Collections.Concurrent.ConcurrentDictionary<string, BrokerOrder> orders;
+    private readonly System.Collections.Concurrent.ConcurrentDictionary<string, BrokerOrder> bufferedOrders;
     private bool isBuffering;
 
     private bool IsBuffering
@@ -24,14 +24,14 @@ internal class OrderStorage : 낷냭<낷낓>
 
     public OrderStorage()
     {
-        orders = new System.Collections.Concurrent.ConcurrentDictionary<string, 낷낓>();
-        bufferedOrders = new System.Collections.Concurrent.ConcurrentDictionary<string, 낷낓>();
+        orders = new System.Collections.Concurrent.ConcurrentDictionary<string, BrokerOrder>();
+        bufferedOrders = new System.Collections.Concurrent.ConcurrentDictionary<string, BrokerOrder>();
     }
 
     /// <summary>
     /// Looks in settled orders first, then the buffer, so a key in either map is found.
     /// </summary>
-    public virtual bool 낿(string key, out 낷낓 order)
+    public virtual bool 낿(string key, out BrokerOrder order)
     {
         if (!orders.TryGetValue(key, out order) && !bufferedOrders.TryGetValue(key, out order))
         {
@@ -40,7 +40,7 @@ internal class OrderStorage : 낷냭<낷낓>
         return true;
     }
 
-    public void 낿(string key, 낷낓 order)
+    public void 낿(string key, BrokerOrder order)
     {
         // Historical orders skip the buffer even while buffering and go straight to the settled
         // map.
@@ -54,7 +54,7 @@ internal class OrderStorage : 낷냭<낷낓>
         orders.TryAdd(key, order);
     }
 
-    public bool 낒(string key, out 낷낓 order)
+    public bool 낒(string key, out BrokerOrder order)
     {
         // Removes from whichever map holds the key, checking settled orders first.
         if (!orders.TryRemove(key, out order) && !bufferedOrders.TryRemove(key, out order))
@@ -67,7 +67,7 @@ internal class OrderStorage : 낷냭<낷낓>
     /// <summary>
     /// Returns only settled orders, so buffered orders stay unseen until FlushBuffer moves them.
     /// </summary>
-    public virtual System.Collections.Generic.IList<낷낓> 낿()
+    public virtual System.Collections.Generic.IList<BrokerOrder> 낿()
     {
         return System.Linq.Enumerable.ToList(orders.Values);
     }
@@ -81,10 +81,10 @@ internal class OrderStorage : 낷냭<낷낓>
     /// Walks LinkedOrders breadth-first to split buffered orders into connected groups, picks each
     /// group's main order and moves it to the settled map.
     /// </summary>
-    public System.Collections.Generic.List<낷낓> FlushBuffer()
+    public System.Collections.Generic.List<BrokerOrder> FlushBuffer()
     {
-        System.Collections.Generic.List<낷낓> result = new System.Collections.Generic.List<낷낓>();
-        System.Collections.Generic.List<System.Collections.Generic.List<낷낓>> groups = new System.Collections.Generic.List<System.Collections.Generic.List<낷낓>>();
+        System.Collections.Generic.List<BrokerOrder> result = new System.Collections.Generic.List<BrokerOrder>();
+        System.Collections.Generic.List<System.Collections.Generic.List<BrokerOrder>> groups = new System.Collections.Generic.List<System.Collections.Generic.List<BrokerOrder>>();
         System.Collections.Generic.HashSet<string> visited = new System.Collections.Generic.HashSet<string>();
         foreach (string key in bufferedOrders.Keys)
         {
@@ -92,7 +92,7 @@ internal class OrderStorage : 낷냭<낷낓>
             {
                 continue;
             }
-            System.Collections.Generic.List<낷낓> group = new System.Collections.Generic.List<낷낓>();
+            System.Collections.Generic.List<BrokerOrder> group = new System.Collections.Generic.List<BrokerOrder>();
             System.Collections.Generic.Queue<string> queue = new System.Collections.Generic.Queue<string>();
             queue.Enqueue(key);
             while (queue.Count > 0)
@@ -117,32 +117,32 @@ internal class OrderStorage : 낷냭<낷낓>
                 groups.Add(group);
             }
         }
-        foreach (System.Collections.Generic.List<낷낓> group in groups)
+        foreach (System.Collections.Generic.List<BrokerOrder> group in groups)
         {
-            System.Collections.Generic.IEnumerable<낷낓> buyOrders = System.Linq.Enumerable.Where(group, (낷낓 order) => order.Side == global::TradingPlatform.BusinessLayer.Side.Buy);
-            System.Collections.Generic.IEnumerable<낷낓> sellOrders = System.Linq.Enumerable.Where(group, (낷낓 order) => order.Side == global::TradingPlatform.BusinessLayer.Side.Sell);
+            System.Collections.Generic.IEnumerable<BrokerOrder> buyOrders = System.Linq.Enumerable.Where(group, (BrokerOrder order) => order.Side == global::TradingPlatform.BusinessLayer.Side.Buy);
+            System.Collections.Generic.IEnumerable<BrokerOrder> sellOrders = System.Linq.Enumerable.Where(group, (BrokerOrder order) => order.Side == global::TradingPlatform.BusinessLayer.Side.Sell);
             if (group.Count == 0)
             {
                 continue;
             }
             // With no single buy or sell order, the first order found in the group becomes the
             // main order and no bracket is attached.
-            낷낓 mainOrder = System.Linq.Enumerable.First(group);
-            낷낓 takeProfitOrder = null;
-            낷낓 stopLossOrder = null;
+            BrokerOrder mainOrder = System.Linq.Enumerable.First(group);
+            BrokerOrder takeProfitOrder = null;
+            BrokerOrder stopLossOrder = null;
             // A lone buy is taken as the entry and its protective orders are looked for among the
             // sells, and the reverse for a lone sell.
             if (System.Linq.Enumerable.Count(buyOrders) == 1)
             {
                 mainOrder = System.Linq.Enumerable.First(buyOrders);
-                takeProfitOrder = System.Linq.Enumerable.FirstOrDefault(sellOrders, (낷낓 order) => order.OrderTypeId == a.ba.납냦());
-                stopLossOrder = System.Linq.Enumerable.FirstOrDefault(sellOrders, (낷낓 order) => order.OrderTypeId == a.ba.납냳());
+                takeProfitOrder = System.Linq.Enumerable.FirstOrDefault(sellOrders, (BrokerOrder order) => order.OrderTypeId == a.ba.납냦());
+                stopLossOrder = System.Linq.Enumerable.FirstOrDefault(sellOrders, (BrokerOrder order) => order.OrderTypeId == a.ba.납냳());
             }
             else if (System.Linq.Enumerable.Count(sellOrders) == 1)
             {
                 mainOrder = System.Linq.Enumerable.First(sellOrders);
-                takeProfitOrder = System.Linq.Enumerable.FirstOrDefault(buyOrders, (낷낓 order) => order.OrderTypeId == a.ba.납냦());
-                stopLossOrder = System.Linq.Enumerable.FirstOrDefault(buyOrders, (낷낓 order) => order.OrderTypeId == a.ba.납냳());
+                takeProfitOrder = System.Linq.Enumerable.FirstOrDefault(buyOrders, (BrokerOrder order) => order.OrderTypeId == a.ba.납냦());
+                stopLossOrder = System.Linq.Enumerable.FirstOrDefault(buyOrders, (BrokerOrder order) => order.OrderTypeId == a.ba.납냳());
             }
             // Take-profit and stop-loss are only attached when both are found; with just one, that
             // order is settled without being attached.
@@ -166,7 +166,7 @@ internal class OrderStorage : 낷냭<낷낓>
             result.Add(mainOrder);
             orders.TryAdd(mainOrder.OrderId, mainOrder);
             bufferedOrders.TryRemove(mainOrder.OrderId, out var _);
-            foreach (낷낓 groupOrder in group)
+            foreach (BrokerOrder groupOrder in group)
             {
                 orders.TryAdd(groupOrder.OrderId, groupOrder);
                 bufferedOrders.TryRemove(groupOrder.OrderId, out var _);

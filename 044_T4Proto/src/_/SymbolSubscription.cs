@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
+using LorneRix.API.REST.Contracts;
 
 namespace 낷;
 
@@ -8,7 +9,7 @@ namespace 낷;
 /// </summary>
 internal class SymbolSubscription
 {
-    public readonly 낷남 Symbol;
+    public readonly MarketDefinition Symbol;
 
     private Quote quoteItem;
 
@@ -42,7 +43,7 @@ internal class SymbolSubscription
         }
     }
 
-    public SymbolSubscription(낷남 symbol)
+    public SymbolSubscription(MarketDefinition symbol)
     {
         Symbol = symbol;
         SubscribedQuoteTypes = new List<SubscribeQuoteType>();
