@@ -1,11 +1,11 @@
-// The vendor's names for the quote and session records the part holds under obfuscated names in src/_.
-global using MarketDataPriceLevel = 낷.Quote;
-global using MarketDataSessionStanding = 낷.DailyStatistics;
+// The vendor's names for the quote and session records the part holds under its own names in src/LorneRixClient.
+global using MarketDataPriceLevel = LorneRixClient.Quote;
+global using MarketDataSessionStanding = LorneRixClient.DailyStatistics;
 global using TradingPlatform.BusinessLayer.Utils;
-// The vendor's names for the account stream's order, position and trade: the part's own classes in src/_.
-global using ValvatixOrderResponse = 낷.BrokerOrder;
-global using ValvatixPosition = 낷.BrokerPosition;
-global using ValvatixTrade = 낷.BrokerTrade;
+// The vendor's names for the account stream's order, position and trade: the part's own classes in src/LorneRixClient.
+global using ValvatixOrderResponse = LorneRixClient.BrokerOrder;
+global using ValvatixPosition = LorneRixClient.BrokerPosition;
+global using ValvatixTrade = LorneRixClient.BrokerTrade;
 // The client layer's exchange, resolved market (with its id builders CreateID and 낿), search hit and account summary:
 // the part's REST exchange entry, market definition and summary and its account figures.
 global using ValvatixExchange = LorneRix.Models.ExchangeDescription;

@@ -1,6 +1,6 @@
-// Written for 044 from src/_'s BrokerOrder, BrokerPosition and BrokerTrade, the part's order, position and trade of
+// Written for 044 from src/LorneRixClient's BrokerOrder, BrokerPosition and BrokerTrade, the part's order, position and trade of
 // the account stream: their base and the holder of the placeholder BrokerOrder compares its status with.
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>The base of the account stream's items; nothing reads members of it.</summary>
 internal abstract class BrokerItem

@@ -1,6 +1,6 @@
-// Written for 044 from src/_'s DictionaryStorage and OrderStorage, which implement it: the part's keyed store of the
+// Written for 044 from src/LorneRixClient's DictionaryStorage and OrderStorage, which implement it: the part's keyed store of the
 // items its account stream keeps (find by id, put, take out, list).
-namespace 낷;
+namespace LorneRixClient;
 
 internal interface IItemStorage<T0>
 {

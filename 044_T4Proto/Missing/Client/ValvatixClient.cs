@@ -34,11 +34,11 @@ internal class ValvatixClient
     private readonly ValvatixEnvironment environment;
     private readonly ConcurrentDictionary<string, TaskCompletionSource<ServerMessage>> pending = new();
     private readonly ConcurrentDictionary<string, ValvatixSymbol> symbolsByMarketId = new();
-    private readonly ConcurrentDictionary<string, 낷.SymbolSubscription> subscriptions = new();
+    private readonly ConcurrentDictionary<string, LorneRixClient.SymbolSubscription> subscriptions = new();
     // The markets whose whole book went to the DOM handlers (the first depth message after subscribing to Level2).
     private readonly ConcurrentDictionary<string, byte> booksSent = new();
 
-    private 낷.T4WebsocketClient socket;
+    private LorneRixClient.T4WebsocketClient socket;
     private HttpClient http;
     private string userId;
     private volatile bool marketDataOn;
@@ -61,11 +61,11 @@ internal class ValvatixClient
         this.environment = environment;
     }
 
-    // The part's keyed stores (src/_/DictionaryStorage.cs, OrderStorage.cs): accounts and positions by id, orders by
+    // The part's keyed stores (src/LorneRixClient/DictionaryStorage.cs, OrderStorage.cs): accounts and positions by id, orders by
     // their unique id; the stream's updates are written into the stored items.
-    public 낷.DictionaryStorage<ValvatixAccountSummary> AccountsProvider { get; } = new();
-    public 낷.DictionaryStorage<ValvatixPosition> PositionsProvider { get; } = new();
-    public 낷.OrderStorage OrdersProvider { get; } = new();
+    public LorneRixClient.DictionaryStorage<ValvatixAccountSummary> AccountsProvider { get; } = new();
+    public LorneRixClient.DictionaryStorage<ValvatixPosition> PositionsProvider { get; } = new();
+    public LorneRixClient.OrderStorage OrdersProvider { get; } = new();
 
     /// <summary>True once the socket has closed or failed after a successful login.</summary>
     public bool NeedToDisconnect { get; private set; }
@@ -84,7 +84,7 @@ internal class ValvatixClient
         }
 
         // The part's own socket: protobuf envelopes over WebSocket4Net, a heartbeat every 20 s once open.
-        socket = new 낷.T4WebsocketClient(settings.WSEndpoint);
+        socket = new LorneRixClient.T4WebsocketClient(settings.WSEndpoint);
         socket.MessageReceived += OnMessage;
         socket.ConnectionClosed = _ => NeedToDisconnect = true;
         if (!socket.Connect(token, out error))
@@ -98,7 +98,7 @@ internal class ValvatixClient
             Firm = prefix,
             Username = username,
             Password = password,
-            AppName = 낷.ConnectionSettings.ClientName,
+            AppName = LorneRixClient.ConnectionSettings.ClientName,
             AppLicense = settings.License ?? string.Empty
         }, token, out error)?.LoginResponse;
         if (loginResponse is null)
@@ -329,7 +329,7 @@ internal class ValvatixClient
     public void Subscribe(ValvatixSymbol symbol, SubscribeQuoteType type)
     {
         symbolsByMarketId[symbol.MarketID] = symbol;
-        var subscription = subscriptions.GetOrAdd(symbol.MarketID, _ => new 낷.SymbolSubscription(symbol));
+        var subscription = subscriptions.GetOrAdd(symbol.MarketID, _ => new LorneRixClient.SymbolSubscription(symbol));
         bool changed;
         lock (subscription)
         {
@@ -368,7 +368,7 @@ internal class ValvatixClient
 
     public void StopMarketDataNoChange() => marketDataOn = false;
 
-    private bool TryGetSubscription(string marketId, out 낷.SymbolSubscription subscription)
+    private bool TryGetSubscription(string marketId, out LorneRixClient.SymbolSubscription subscription)
     {
         subscription = null;
         return marketDataOn && marketId is not null && subscriptions.TryGetValue(marketId, out subscription);
@@ -511,7 +511,7 @@ internal class ValvatixClient
     public IEnumerable<Candle> GetCandles(ValvatixSymbol symbol, DateTime fromCst, DateTime toCst, HistoryAggregation aggregation, CancellationToken token, out string error)
     {
         var period = aggregation.GetPeriod;
-        var response = Get<낷.ChartResponse>($"chart/barchart?{MarketQuery(symbol)}&barPeriod={period.BasePeriod}&barInterval={period.PeriodMultiplier}&tradeDateStart={D(fromCst)}&tradeDateEnd={D(toCst)}", token, out error);
+        var response = Get<LorneRixClient.ChartResponse>($"chart/barchart?{MarketQuery(symbol)}&barPeriod={period.BasePeriod}&barInterval={period.PeriodMultiplier}&tradeDateStart={D(fromCst)}&tradeDateEnd={D(toCst)}", token, out error);
         return response?.bars;
     }
 

@@ -51,7 +51,7 @@ internal static class ValvatixTypeConverters
         _ => AggressorFlag.NotSet
     };
 
-    // The conversions the part's BrokerOrder (src/_) calls.
+    // The conversions the part's BrokerOrder (src/LorneRixClient) calls.
 
     /// <summary>The platform's status of an order from the broker's status and the change that made it.</summary>
     public static OrderStatus 낿(T4Proto.V1.Common.OrderStatus status, OrderChange change) => status switch

@@ -1,4 +1,4 @@
-using 낷;
+using LorneRixClient;
 
 namespace LorneRix;
 

@@ -286,7 +286,7 @@ namespace LorneRix.API.REST.Contracts
         /// </summary>
         internal static string BuildId(string exchangeId, string contractId, string marketId) => $"{exchangeId}{Literals.IdSeparator()}{contractId}{Literals.IdSeparator()}{marketId}";
 
-        // The id builder under the names the vendor (ValvatixSymbol.CreateID) and src/_'s classes (MarketDefinition.낿) call it by.
+        // The id builder under the names the vendor (ValvatixSymbol.CreateID) and src/LorneRixClient's classes (MarketDefinition.낿) call it by.
         internal static string CreateID(string exchangeId, string contractId, string marketId) => BuildId(exchangeId, contractId, marketId);
 
         internal static string 낿(string exchangeId, string contractId, string marketId) => BuildId(exchangeId, contractId, marketId);

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Maps some names to other spellings; names not in the table are returned unchanged.

@@ -9,7 +9,7 @@ using SuperSocket.ClientEngine;
 using T4Proto.V1.Service;
 using WebSocket4Net;
 
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Protobuf client over WebSocket4Net that sends a heartbeat every 20 seconds and times the reply

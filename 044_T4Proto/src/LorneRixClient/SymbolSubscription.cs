@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using TradingPlatform.BusinessLayer;
 using LorneRix.API.REST.Contracts;
 
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Per-symbol subscription state holding the latest quote and the quote types subscribed.

@@ -1,6 +1,6 @@
 using TradingPlatform.BusinessLayer;
 
-namespace 낷;
+namespace LorneRixClient;
 
 internal class BrokerTrade : BrokerItem
 {

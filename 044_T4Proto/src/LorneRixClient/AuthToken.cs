@@ -1,6 +1,6 @@
 using Newtonsoft.Json;
 
-namespace 낷;
+namespace LorneRixClient;
 
 internal class AuthToken
 {

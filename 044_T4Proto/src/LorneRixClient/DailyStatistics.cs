@@ -1,4 +1,4 @@
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Each figure is nullable so that a value never received stays distinct from zero.

@@ -1,4 +1,4 @@
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Endpoint settings fixed at construction; the setters are private, so values cannot change

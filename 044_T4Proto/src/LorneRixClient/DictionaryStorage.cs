@@ -1,4 +1,4 @@
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Thread-safe keyed store where a later write under the same key replaces the earlier one.

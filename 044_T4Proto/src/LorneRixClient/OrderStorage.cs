@@ -1,4 +1,4 @@
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Keeps orders in two maps: settled orders and live orders held back while buffering, until

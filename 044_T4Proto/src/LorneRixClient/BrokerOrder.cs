@@ -1,9 +1,9 @@
 using TradingPlatform.BusinessLayer;
 using LorneRix;
 using LorneRix.API.REST.Contracts;
-using static 낷.Placeholders;
+using static LorneRixClient.Placeholders;
 
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Order state, filled from order routing updates.

@@ -2,7 +2,7 @@ using System;
 using LorneRix.API.REST.Models;
 using LorneRix.Models;
 
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Chart reply whose lowercase property names follow the payload field names, so renaming them

@@ -2,7 +2,7 @@ using TradingPlatform.BusinessLayer;
 using LorneRix;
 using LorneRix.API.REST.Contracts;
 
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Open position data from account position messages.

@@ -1,6 +1,6 @@
 using System;
 
-namespace 낷;
+namespace LorneRixClient;
 
 /// <summary>
 /// Top-of-book quote; a missing side holds 0 when the quote is first created.
