@@ -1,11 +1,11 @@
 // The Renko brick builders' base under the names its two subclasses (HistoryProcessorRenkoHL, HistoryProcessorRenkoHeikinAshi)
-// use: it is the builder base 냭.냭낳 (src/_/HistoryProcessorRenkoImpl.cs), whose members carry obfuscated names. Each name
-// is joined to the 냭낳 member of the same signature and role; nothing is computed here.
+// use: it is the builder base 냭.RenkoBuilder (src/_/HistoryProcessorRenkoImpl.cs), whose members carry obfuscated names. Each name
+// is joined to the RenkoBuilder member of the same signature and role; nothing is computed here.
 using TradingPlatform.BusinessLayer;
 
 namespace HistoryProcessorRenko;
 
-internal abstract class HistoryProcessorRenkoBase : 냭.냭낳
+internal abstract class HistoryProcessorRenkoBase : 냭.RenkoBuilder
 {
     protected HistoryProcessorRenkoBase(bool useBothWicks) : base(useBothWicks) { }
 
@@ -25,7 +25,7 @@ internal abstract class HistoryProcessorRenkoBase : 냭.냭낳
     // Starts the current brick at a price.
     protected void CalculateBarPrices(double open, double volume, double quoteAssetVolume, long ticksLeft, double openInterest, double fundingRate) => 낿(open, volume, quoteAssetVolume, ticksLeft, openInterest, fundingRate);
     protected void GetOHLCFromItem(IHistoryItem item, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate) => 낿(item, out price, out volume, out quoteAssetVolume, out openInterest, out fundingRate);
-    // Whether the item is complete (a finished bar), the 냭낳 check the last item of a history passes before it is used.
+    // Whether the item is complete (a finished bar), the RenkoBuilder check the last item of a history passes before it is used.
     protected bool IsSessionStarted(IHistoryItem item) => 낒(item);
     protected void SetCurrentBar(IList<IHistoryItem> items, bool replaceFirst) => 낿(items, replaceFirst);
     // Resets the tracked extremes of the current brick once bricks closed.

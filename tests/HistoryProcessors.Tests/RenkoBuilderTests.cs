@@ -2,7 +2,7 @@ using TradingPlatform.BusinessLayer;
 
 namespace HistoryProcessors.Tests;
 
-// The Renko processor ends the program at its guard here; its brick builder (냭.냭낳 and its subclasses) is tested on its own.
+// The Renko processor ends the program at its guard here; its brick builder (냭.RenkoBuilder and its subclasses) is tested on its own.
 public class RenkoBuilderTests
 {
     [Fact]
@@ -13,7 +13,7 @@ public class RenkoBuilderTests
             Symbol = TestSymbols.WithTickSize(1),
             Aggregation = new HistoryAggregationRenko(Period.MIN1, HistoryType.Last, 2, RenkoStyle.InvertCloseBased, 100, 100, false, false)
         };
-        var builder = 냭.냭낳.Create(parameters);
+        var builder = 냭.RenkoBuilder.Create(parameters);
         builder.IsSessionStartedFunc = (_, _) => false;
 
         var t0 = new DateTime(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc).Ticks;
@@ -37,7 +37,7 @@ public class RenkoBuilderTests
             Symbol = TestSymbols.WithTickSize(1),
             Aggregation = new HistoryAggregationRenko(Period.MIN1, HistoryType.Last, 2, RenkoStyle.LowToHigh, 100, 100, false, false)
         };
-        var builder = 냭.냭낳.Create(parameters);
+        var builder = 냭.RenkoBuilder.Create(parameters);
         builder.IsSessionStartedFunc = (_, _) => false;
 
         var t0 = new DateTime(2024, 1, 2, 10, 0, 0, DateTimeKind.Utc).Ticks;

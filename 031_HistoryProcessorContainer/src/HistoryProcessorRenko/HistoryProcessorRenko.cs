@@ -8,7 +8,7 @@ namespace HistoryProcessorRenko;
 public class HistoryProcessorRenko : HistoryProcessor
 {
 	private IHistoryProcessor _baseProcessor;
-	private 냭.냭낳 _renkoBuilder;
+	private 냭.RenkoBuilder _renkoBuilder;
 
 	/// <summary>
 	/// Default aggregation for this processor: one-minute base bars of Last prices. The remaining
@@ -68,7 +68,7 @@ public class HistoryProcessorRenko : HistoryProcessor
 		
 		// The builder gets the original parameters, so it reads the Renko settings. The base
 		// processor below gets a copy carrying the underlying aggregation.
-		_renkoBuilder = 냭.냭낳.Create(historyRequestParameters);
+		_renkoBuilder = 냭.RenkoBuilder.Create(historyRequestParameters);
 
 		// Session resets come from the platform's IsResetRequired, which the constructor enables
 		// through IsResetOnDayOpeningAllowed.

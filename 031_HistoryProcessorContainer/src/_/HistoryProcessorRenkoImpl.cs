@@ -9,7 +9,7 @@ using Trend = HistoryProcessorRenko.Trend;
 /// Holds the shared brick-building state. Create picks the subclass by style, and the subclass
 /// supplies the price rules.
 /// </summary>
-abstract class 냭낳 : IDisposable
+abstract class RenkoBuilder : IDisposable
 {
 	private Period _period;
 	private Func<long, long, bool> _isSessionStartedFunc;
@@ -59,7 +59,7 @@ abstract class 냭낳 : IDisposable
 
 	public HistoryItemBar CurrentRenkoBar { get; private protected set; }
 
-	protected 냭낳(bool useBothWicks)
+	protected RenkoBuilder(bool useBothWicks)
 	{
 		_useBothWicks = useBothWicks;
 		// The extremes start at opposite limits so the first Math.Max or Math.Min takes a real
@@ -72,7 +72,7 @@ abstract class 냭낳 : IDisposable
 	
 	public abstract IList<IHistoryItem> 낿(IList<IHistoryItem> history, int progressPercent);
 
-	public static 냭낳 Create(HistoryRequestParameters parameters)
+	public static RenkoBuilder Create(HistoryRequestParameters parameters)
 	{
 		var renkoStyle = RenkoStyle.LowToHigh;
 
@@ -83,7 +83,7 @@ abstract class 냭낳 : IDisposable
 			renkoStyle = (RenkoStyle)(int)((SelectItem)styleItem.Value).Value;
 		}
 
-		냭낳 builder = renkoStyle switch
+		RenkoBuilder builder = renkoStyle switch
 		{
 			RenkoStyle.HighToLowCloseBased => new HistoryProcessorRenko.HistoryProcessorRenkoHL(true),
 			RenkoStyle.InvertLowHigh => new HistoryProcessorRenko.HistoryProcessorRenkoHeikinAshi(false),

@@ -1,8 +1,8 @@
 // The PointsAndFigures processor's column direction (its callers cast 0 for a rising column, 1 for a falling one).
 namespace 냭;
 
-internal enum 냭냿
+internal enum ColumnDirection
 {
-    낞냧 = 0,
+    Rising = 0,
     Falling = 1,
 }
