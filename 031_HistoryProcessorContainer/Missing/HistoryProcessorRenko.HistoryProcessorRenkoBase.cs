@@ -1,5 +1,5 @@
 // The Renko brick builders' base under the names its two subclasses (HistoryProcessorRenkoHL, HistoryProcessorRenkoHeikinAshi)
-// use: it is the builder base 냭.RenkoBuilder (src/_/HistoryProcessorRenkoImpl.cs), whose members carry obfuscated names. Each name
+// use: it is the builder base 냭.RenkoBuilder (src/_/HistoryProcessorRenkoImpl.cs), whose methods carry obfuscated names. Each name
 // is joined to the RenkoBuilder member of the same signature and role; nothing is computed here.
 using TradingPlatform.BusinessLayer;
 
@@ -35,18 +35,18 @@ internal abstract class HistoryProcessorRenkoBase : 냭.RenkoBuilder
     protected void CalculateBar(IList<IHistoryItem> items) => 낿(items);
     protected double BrickSizeValue(Trend trend) => 낿(trend);
 
-    protected IHistoryItem BaseItem { get => 낞냊; set => 낞냊 = value; }
-    protected HistoryItemBar _baseItemBar => 낞냷;
+    protected IHistoryItem BaseItem { get => _lastItem; set => _lastItem = value; }
+    protected HistoryItemBar _baseItemBar => _baseBar;
     protected bool _isFirstBar { get => 낞냲; set => 낞냲 = value; }
-    protected Symbol BrickSize => 낞낱;
-    protected int BrickCountValue => 낞낝;
+    protected Symbol BrickSize => _symbol;
+    protected int BrickCountValue => _brickSize;
     // The aggregation's ShowWicks: session and current-brick extremes are tracked for the wicks.
-    protected bool HighLowVisibility => 낞낪;
+    protected bool HighLowVisibility => _showWicks;
     // Tick periods: items are single prices of the history type and bring their volume.
-    protected bool ShowWicks => 낞냽;
-    protected HistoryType OriginalHistoryType => 낞냓;
-    protected double SessionHigh { get => 낞널; set => 낞널 = value; }
-    protected double SessionLow { get => 낞냢; set => 낞냢 = value; }
-    protected double CurrentBarRealHigh { get => 낞냙; set => 낞냙 = value; }
-    protected double CurrentBarRealLow { get => 낞넅; set => 낞넅 = value; }
+    protected bool ShowWicks => _isTickPeriod;
+    protected HistoryType OriginalHistoryType => _historyType;
+    protected double SessionHigh { get => _sessionHigh; set => _sessionHigh = value; }
+    protected double SessionLow { get => _sessionLow; set => _sessionLow = value; }
+    protected double CurrentBarRealHigh { get => _currentBarHigh; set => _currentBarHigh = value; }
+    protected double CurrentBarRealLow { get => _currentBarLow; set => _currentBarLow = value; }
 }

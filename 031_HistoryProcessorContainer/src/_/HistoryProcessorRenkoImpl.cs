@@ -13,25 +13,25 @@ abstract class RenkoBuilder : IDisposable
 {
 	private Period _period;
 	private Func<long, long, bool> _isSessionStartedFunc;
-	protected bool 낞냽;
-	protected int 낞낝;
+	protected bool _isTickPeriod;
+	protected int _brickSize;
 	private double _extension;
 	private double _inversion;
 	private bool _buildCurrentBar;
-	protected bool 낞낪;
-	protected Symbol 낞낱;
-	protected HistoryType 낞냓;
-	protected HistoryItemBar 낞냷;
-	protected IHistoryItem 낞냊;
+	protected bool _showWicks;
+	protected Symbol _symbol;
+	protected HistoryType _historyType;
+	protected HistoryItemBar _baseBar;
+	protected IHistoryItem _lastItem;
 	private Trend _lastTrend;
 	private readonly bool _useBothWicks;
 	protected bool 낞냲;
 	private double _inversionOffset;
 	private double _extensionOffset;
-	protected double 낞널;
-	protected double 낞냢;
-	protected double 낞냙;
-	protected double 낞넅;
+	protected double _sessionHigh;
+	protected double _sessionLow;
+	protected double _currentBarHigh;
+	protected double _currentBarLow;
 	private bool _currentBarAppended;
 
 	public Period Period
@@ -41,7 +41,7 @@ abstract class RenkoBuilder : IDisposable
 		{
 			_period = value;
 			// The tick-period flag is set in the setter, so it always matches Period.
-			낞냽 = Period == Period.TICK1;
+			_isTickPeriod = Period == Period.TICK1;
 		}
 	}
 
@@ -64,8 +64,8 @@ abstract class RenkoBuilder : IDisposable
 		_useBothWicks = useBothWicks;
 		// The extremes start at opposite limits so the first Math.Max or Math.Min takes a real
 		// price.
-		낞널 = double.MinValue;
-		낞냢 = double.MaxValue;
+		_sessionHigh = double.MinValue;
+		_sessionLow = double.MaxValue;
 
 		낒();
 	}
@@ -106,7 +106,7 @@ abstract class RenkoBuilder : IDisposable
 		// If an earlier item exists and no new session has started, the subclass processes the
 		// item. On the first item or at a session start, the current bar restarts from this item's
 		// price.
-		if (낞냊 != null && !IsSessionStartedFunc(CurrentRenkoBar.TicksLeft, 낞냊.TicksLeft))
+		if (_lastItem != null && !IsSessionStartedFunc(CurrentRenkoBar.TicksLeft, _lastItem.TicksLeft))
 		{
 			list.AddRange(this.낿());
 		}
@@ -120,7 +120,7 @@ abstract class RenkoBuilder : IDisposable
 		{
 			// With live building, the current bar is returned when bricks closed or on the first
 			// item, and the tracked extremes are reset.
-			if (list.Count > 0 || 낞냊 == null)
+			if (list.Count > 0 || _lastItem == null)
 			{
 				list.Add(CurrentRenkoBar);
 
@@ -129,7 +129,7 @@ abstract class RenkoBuilder : IDisposable
 		}
 
 		// Stored last so the next session check compares against the previous item.
-		낞냊 = args.HistoryItem;
+		_lastItem = args.HistoryItem;
 
 		return list;
 	}
@@ -146,41 +146,41 @@ abstract class RenkoBuilder : IDisposable
 		CurrentRenkoBar.Low = low;
 		
 		// A brick never ends before the base item that closed it.
-		CurrentRenkoBar.TicksRight = Math.Max(CurrentRenkoBar.TicksRight, 낞냊.TicksRight);
+		CurrentRenkoBar.TicksRight = Math.Max(CurrentRenkoBar.TicksRight, _lastItem.TicksRight);
 		CurrentRenkoBar.SetIsTemporaryBar(false);
 
 		// On a trend change with wicks shown, the brick's wick is extended to the body extreme
 		// recorded at the previous reversal.
-		if (낞낪 && _lastTrend != trend)
+		if (_showWicks && _lastTrend != trend)
 		{
 			if (trend == Trend.Down)
 			{
-				CurrentRenkoBar.High = Math.Max(CurrentRenkoBar.High, 낞널);
+				CurrentRenkoBar.High = Math.Max(CurrentRenkoBar.High, _sessionHigh);
 			}
 			else if (trend == Trend.Up)
 			{
-				CurrentRenkoBar.Low = Math.Min(CurrentRenkoBar.Low, 낞냢);
+				CurrentRenkoBar.Low = Math.Min(CurrentRenkoBar.Low, _sessionLow);
 			}
 
-			낞널 = Math.Max(낞냷.Open, 낞냷.Close);
-			낞냢 = Math.Min(낞냷.Open, 낞냷.Close);
+			_sessionHigh = Math.Max(_baseBar.Open, _baseBar.Close);
+			_sessionLow = Math.Min(_baseBar.Open, _baseBar.Close);
 		}
 
 		items.Add(CurrentRenkoBar);
 
-		낞냷 = CurrentRenkoBar;
+		_baseBar = CurrentRenkoBar;
 		// The next brick starts one tick after the last one and opens at its close. High and Low
 		// start inverted, from the body edges, so that later updates widen them.
 		CurrentRenkoBar = new HistoryItemBar
 		{
-			TicksLeft = 낞냷.TicksRight + 1L,
-			TicksRight = 낞냷.TicksRight + 2L,
-			Open = 낞냷.Close,
-			Close = 낞냷.Close,
-			High = Math.Min(낞냷.Open, 낞냷.Close),
-			Low = Math.Max(낞냷.Open, 낞냷.Close),
-			OpenInterest = 낞냷.OpenInterest,
-			FundingRate = 낞냷.FundingRate
+			TicksLeft = _baseBar.TicksRight + 1L,
+			TicksRight = _baseBar.TicksRight + 2L,
+			Open = _baseBar.Close,
+			Close = _baseBar.Close,
+			High = Math.Min(_baseBar.Open, _baseBar.Close),
+			Low = Math.Max(_baseBar.Open, _baseBar.Close),
+			OpenInterest = _baseBar.OpenInterest,
+			FundingRate = _baseBar.FundingRate
 		};
 		CurrentRenkoBar.SetIsTemporaryBar(true);
 
@@ -235,21 +235,21 @@ abstract class RenkoBuilder : IDisposable
 	{
 		if (parameters.Aggregation is HistoryAggregationRenko renkoAggregation)
 		{
-			낞낱 = parameters.Symbol;
-			낞냓 = renkoAggregation.HistoryType;
+			_symbol = parameters.Symbol;
+			_historyType = renkoAggregation.HistoryType;
 			Period = renkoAggregation.Period;
-			낞낝 = renkoAggregation.BrickSize;
+			_brickSize = renkoAggregation.BrickSize;
 			// Extension and inversion are given in percent, so 100 becomes 1.0.
 			_extension = renkoAggregation.Extension / 100.0;
 			_inversion = renkoAggregation.Inversion / 100.0;
 			BuildCurrentBar = renkoAggregation.BuildCurrentBar;
-			낞낪 = renkoAggregation.ShowWicks;
+			_showWicks = renkoAggregation.ShowWicks;
 
 			// Offset = floor((1 - fraction) * size), capped at size - 1. For size 10: 100% gives
 			// 0, 50% gives 5, and 0% gives 10, which is capped to 9.
-			int maxOffset = 낞낝 - 1;
-			_extensionOffset = Math.Min(maxOffset, Math.Floor((1 - _extension) * (double)낞낝));
-			_inversionOffset = Math.Min(maxOffset, Math.Floor((1 - _inversion) * (double)낞낝));
+			int maxOffset = _brickSize - 1;
+			_extensionOffset = Math.Min(maxOffset, Math.Floor((1 - _extension) * (double)_brickSize));
+			_inversionOffset = Math.Min(maxOffset, Math.Floor((1 - _inversion) * (double)_brickSize));
 		}
 		else
 		{
@@ -272,7 +272,7 @@ abstract class RenkoBuilder : IDisposable
 			FundingRate = fundingRate
 		};
 
-		if (낞냽)
+		if (_isTickPeriod)
 		{
 			CurrentRenkoBar.Volume += volume;
 			CurrentRenkoBar.QuoteAssetVolume += quoteAssetVolume;
@@ -281,7 +281,7 @@ abstract class RenkoBuilder : IDisposable
 
 		// The clone keeps the previous-brick state separate from the current bar that is mutated
 		// later.
-		낞냷 = ((HistoryItem) CurrentRenkoBar).Clone() as HistoryItemBar;
+		_baseBar = ((HistoryItem) CurrentRenkoBar).Clone() as HistoryItemBar;
 		낞냲 = true;
 	}
 
@@ -294,9 +294,9 @@ abstract class RenkoBuilder : IDisposable
 		openInterest = double.NaN;
 		fundingRate = double.NaN;
 
-		if (낞냽)
+		if (_isTickPeriod)
 		{
-			switch (낞냓)
+			switch (_historyType)
 			{
 				case HistoryType.Bid:
 					price = historyItem[PriceType.Bid];
@@ -356,7 +356,7 @@ abstract class RenkoBuilder : IDisposable
 	protected void 낿(IList<IHistoryItem> items)
 	{
 		// Applies only to non-tick periods, when there are bricks and the previous item is a bar.
-		if (낞냊 is not HistoryItemBar historyItemBar || items.Count == 0 || 낞냽)
+		if (_lastItem is not HistoryItemBar historyItemBar || items.Count == 0 || _isTickPeriod)
 		{
 			return;
 		}
@@ -383,8 +383,8 @@ abstract class RenkoBuilder : IDisposable
 
 	protected void 낒()
 	{
-		낞냙 = double.MinValue;
-		낞넅 = double.MaxValue;
+		_currentBarHigh = double.MinValue;
+		_currentBarLow = double.MaxValue;
 	}
 	
 	protected bool 낒(IHistoryItem historyItem)
@@ -407,8 +407,8 @@ abstract class RenkoBuilder : IDisposable
 	
 	public void Dispose()
 	{
-		낞낱 = null;
-		낞냷 = null;
+		_symbol = null;
+		_baseBar = null;
 		CurrentRenkoBar = null;
 	}
 }
