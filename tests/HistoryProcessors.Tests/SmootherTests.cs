@@ -17,7 +17,7 @@ public class SmootherTests
 
         Assert.Equal(new double?[] { null, 11, 14 }, Run(new Smoothing.SimpleBarSmoother(2)));
         Assert.Equal(new double?[] { null, 11.6667, 14.5556 }, Run(new Smoothing.ExponentialBarSmoother(2)));
-        Assert.Equal(new double?[] { null, 11.3333, 14.6667 }, Run(new 너.LWMA(2)));
+        Assert.Equal(new double?[] { null, 11.3333, 14.6667 }, Run(new Smoothing.LWMA(2)));
         Assert.Equal(new double?[] { null, 11, 13.5 }, Run(new Smoothing.SmoothedBarSmoother(2)));
     }
 }

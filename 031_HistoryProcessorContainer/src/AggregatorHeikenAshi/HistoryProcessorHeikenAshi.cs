@@ -423,7 +423,7 @@ namespace AggregatorHeikenAshi
             {
                 HeikenAshiSmoosedType.SMA => new Smoothing.SimpleBarSmoother(period),
                 HeikenAshiSmoosedType.EMA2 => new Smoothing.ExponentialBarSmoother(period),
-                HeikenAshiSmoosedType.LWMA => new 너.LWMA(period),
+                HeikenAshiSmoosedType.LWMA => new Smoothing.LWMA(period),
                 HeikenAshiSmoosedType.HChLSmoother => new Smoothing.SmoothedBarSmoother(period),
                 _ => throw new NotSupportedException($"{Resources.HeikenAshiSmoothingNoInteriorsError}{type}{Resources.HeikenAshiSmoothingShouldNotHappenError}")
             };

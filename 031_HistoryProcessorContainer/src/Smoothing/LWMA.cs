@@ -1,4 +1,4 @@
-namespace 너
+namespace Smoothing
 {
     /// <summary>
     /// Linearly weighted moving average over the stored bars, with weights 1 to SmoothingPeriod.
