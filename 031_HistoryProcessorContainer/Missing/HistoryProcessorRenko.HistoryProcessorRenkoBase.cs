@@ -1,5 +1,5 @@
 // The Renko brick builders' base under the names its two subclasses (HistoryProcessorRenkoHL, HistoryProcessorRenkoHeikinAshi)
-// use: it is the builder base 냭.RenkoBuilder (src/_/HistoryProcessorRenkoImpl.cs), whose methods carry obfuscated names. Each name
+// use: it is the builder base 냭.RenkoBuilder (src/_/RenkoBuilder.cs), whose methods carry obfuscated names. Each name
 // is joined to the RenkoBuilder member of the same signature and role; nothing is computed here.
 using TradingPlatform.BusinessLayer;
 

@@ -41,7 +41,7 @@ namespace HistoryProcessorPointsAndFigures
         private Symbol _symbol;
         private HistoryAggregationPointsAndFigures _aggregation;
         private HistoryType _historyType;
-        private 냭.ColumnDirection? _direction;
+        private ColumnDirection? _direction;
         private IHistoryItem _pendingItem;
 
         public override SubscribeQuoteType? GetSubscribeQuoteType => this._baseProcessor.GetSubscribeQuoteType;
@@ -348,14 +348,14 @@ namespace HistoryProcessorPointsAndFigures
                     this._currentBar.SetData(a.ah.낺(), ticks > 0 ? a.ah.냸() : a.ah.낚());
                     hb = this._currentBar;
                     // 0 marks a rising column and 1 a falling one, matching the sign of the move.
-                    this._direction = (냭.ColumnDirection)(ticks > 0 ? 0 : 1);
+                    this._direction = (ColumnDirection)(ticks > 0 ? 0 : 1);
                 }
             }
             else
             {
                 // Ticks are measured so that a positive value always means movement in the current
                 // column's direction.
-                var ticks = this._direction == 냭.ColumnDirection.Rising ? this._symbol.CalculateTicks(this._currentBar.Close, price.Price) : this._symbol.CalculateTicks(price.Price, this._currentBar.Close);
+                var ticks = this._direction == ColumnDirection.Rising ? this._symbol.CalculateTicks(this._currentBar.Close, price.Price) : this._symbol.CalculateTicks(price.Price, this._currentBar.Close);
 
                 this.ProcessDirectionalMove(price, ticks, volumeAlreadyCounted, out hb2, out hb);
             }
@@ -369,8 +369,8 @@ namespace HistoryProcessorPointsAndFigures
             newBar = null;
 
             // Continuation moves the close with the column. A reversal moves against it.
-            var continuationSign = this._direction == 냭.ColumnDirection.Rising ? 1 : -1;
-            var reversalSign = this._direction == 냭.ColumnDirection.Rising ? -1 : 1;
+            var continuationSign = this._direction == ColumnDirection.Rising ? 1 : -1;
+            var reversalSign = this._direction == ColumnDirection.Rising ? -1 : 1;
 
             if (ticks > 0)
             {
@@ -413,7 +413,7 @@ namespace HistoryProcessorPointsAndFigures
                         this._currentBar.Low = Math.Min(this._currentBar.Open, this._currentBar.Close);
                         this._currentBar.High = Math.Max(this._currentBar.Open, this._currentBar.Close);
                         this._currentBar.SetData(a.ah.낸(), true);
-                        this._currentBar.SetData(a.ah.낺(), this._direction == 냭.ColumnDirection.Rising ? a.ah.낚() : a.ah.냸());
+                        this._currentBar.SetData(a.ah.낺(), this._direction == ColumnDirection.Rising ? a.ah.낚() : a.ah.냸());
 
                         if (!volumeAlreadyCounted)
                         {
@@ -443,14 +443,14 @@ namespace HistoryProcessorPointsAndFigures
                         };
                         // In a column that was rising, the new column falls: high is its open and
                         // low is its close. The reverse holds for a falling column.
-                        this._currentBar.High = this._direction == 냭.ColumnDirection.Rising ? this._currentBar.Open : this._currentBar.Close;
-                        this._currentBar.Low = this._direction == 냭.ColumnDirection.Rising ? this._currentBar.Close : this._currentBar.Open;
-                        this._currentBar.SetData(a.ah.낺(), this._direction == 냭.ColumnDirection.Rising ? a.ah.낚() : a.ah.냸());
+                        this._currentBar.High = this._direction == ColumnDirection.Rising ? this._currentBar.Open : this._currentBar.Close;
+                        this._currentBar.Low = this._direction == ColumnDirection.Rising ? this._currentBar.Close : this._currentBar.Open;
+                        this._currentBar.SetData(a.ah.낺(), this._direction == ColumnDirection.Rising ? a.ah.낚() : a.ah.냸());
                         newBar = this._currentBar;
                     }
 
                     // The direction flips after either kind of reversal.
-                    this._direction = (냭.ColumnDirection)(this._direction == 냭.ColumnDirection.Rising ? 1 : 0);
+                    this._direction = (ColumnDirection)(this._direction == ColumnDirection.Rising ? 1 : 0);
                 }
                 else
                 {

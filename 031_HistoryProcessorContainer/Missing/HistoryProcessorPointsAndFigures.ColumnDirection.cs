@@ -1,5 +1,5 @@
 // The PointsAndFigures processor's column direction (its callers cast 0 for a rising column, 1 for a falling one).
-namespace 냭;
+namespace HistoryProcessorPointsAndFigures;
 
 internal enum ColumnDirection
 {
