@@ -173,7 +173,7 @@ public sealed class LorneRixClientTests
             // The held take-profit and stop-loss legs are linked with it.
             Assert.True(working.HasSlTp);
             Assert.Equal(3, working.LinkedOrders.Length);
-            Assert.True(client.OrdersProvider.낿(working.OrderId, out _));
+            Assert.True(client.OrdersProvider.TryGet(working.OrderId, out _));
 
             var revise = new OrderRevise.Types.Revise { UniqueId = working.OrderId, Volume = 1, LimitPrice = ValvatixConverters.ToProtoPrice(4996m) };
             Assert.True(client.PlaceOrder(symbol, "ACC1", revise, out error), error);
@@ -193,8 +193,8 @@ public sealed class LorneRixClientTests
         var client = Connect();
         try
         {
-            BrokerFixture.WaitFor(() => client.AccountsProvider.낿().Any(a => a.Balance > 0), "the account's figures");
-            var account = client.AccountsProvider.낿().Single();
+            BrokerFixture.WaitFor(() => client.AccountsProvider.GetAll().Any(a => a.Balance > 0), "the account's figures");
+            var account = client.AccountsProvider.GetAll().Single();
             Assert.Equal(("ACC1", "Demo account", 50000d), (account.Id, account.Name, account.Balance));
 
             var symbol = Es(client);
@@ -215,7 +215,7 @@ public sealed class LorneRixClientTests
             Assert.Equal((symbol.Id, 3d, Side.Sell), (fill.SymbolId, fill.Quantity, fill.Side));
             var position = positions.Single();
             Assert.Equal((symbol.Id, Side.Sell, 3d, fill.Price.Value), (position.SymbolId, position.Side, position.Quantity, position.OpenPrice));
-            Assert.True(client.PositionsProvider.낿(position.PositionId, out _));
+            Assert.True(client.PositionsProvider.TryGet(position.PositionId, out _));
 
             // Closing: the Flatten order leaves no quantity.
             Assert.True(client.PlaceOrder(symbol, "ACC1", out error, new OrderSubmit.Types.Order { PriceType = T4Proto.V1.Common.PriceType.Flatten }), error);

@@ -4,11 +4,11 @@ namespace LorneRixClient;
 
 internal interface IItemStorage<T0>
 {
-    bool 낿(string key, out T0 item);
+    bool TryGet(string key, out T0 item);
 
-    void 낿(string key, T0 item);
+    void Add(string key, T0 item);
 
-    bool 낒(string key, out T0 item);
+    bool TryRemove(string key, out T0 item);
 
-    System.Collections.Generic.IList<T0> 낿();
+    System.Collections.Generic.IList<T0> GetAll();
 }

@@ -198,23 +198,23 @@ internal class ValvatixClient
                 break;
             case ServerMessage.PayloadOneofCase.AccountDetails:
                 {
-                    if (!AccountsProvider.낿(message.AccountDetails.AccountId, out var account))
-                        AccountsProvider.낿(message.AccountDetails.AccountId, account = new ValvatixAccountSummary());
+                    if (!AccountsProvider.TryGet(message.AccountDetails.AccountId, out var account))
+                        AccountsProvider.Add(message.AccountDetails.AccountId, account = new ValvatixAccountSummary());
                     account.Update(message.AccountDetails);
                     accountHandlers?.Invoke(account);
                     break;
                 }
             case ServerMessage.PayloadOneofCase.AccountUpdate:
                 {
-                    if (!AccountsProvider.낿(message.AccountUpdate.AccountId, out var account))
-                        AccountsProvider.낿(message.AccountUpdate.AccountId, account = new ValvatixAccountSummary());
+                    if (!AccountsProvider.TryGet(message.AccountUpdate.AccountId, out var account))
+                        AccountsProvider.Add(message.AccountUpdate.AccountId, account = new ValvatixAccountSummary());
                     account.Update(message.AccountUpdate);
                     accountHandlers?.Invoke(account);
                     break;
                 }
             case ServerMessage.PayloadOneofCase.AccountProfit:
                 {
-                    if (AccountsProvider.낿(message.AccountProfit.AccountId, out var account))
+                    if (AccountsProvider.TryGet(message.AccountProfit.AccountId, out var account))
                     {
                         account.Update(message.AccountProfit);
                         accountHandlers?.Invoke(account);
@@ -260,8 +260,8 @@ internal class ValvatixClient
     private void OnAccountPosition(AccountPosition position)
     {
         var positionId = ValvatixPosition.GetPositionId(position.AccountId, ValvatixSymbol.CreateID(position.ExchangeId, position.ContractId, position.MarketId));
-        if (!PositionsProvider.낿(positionId, out var item))
-            PositionsProvider.낿(positionId, item = new ValvatixPosition());
+        if (!PositionsProvider.TryGet(positionId, out var item))
+            PositionsProvider.Add(positionId, item = new ValvatixPosition());
         item.WriteFromPosition(position);
         positionHandlers?.Invoke(item);
     }
@@ -269,7 +269,7 @@ internal class ValvatixClient
     private void OnAccountPositionProfit(AccountPositionProfit profit)
     {
         var positionId = ValvatixPosition.GetPositionId(profit.AccountId, ValvatixSymbol.CreateID(profit.ExchangeId, profit.ContractId, profit.MarketId));
-        if (!PositionsProvider.낿(positionId, out var item))
+        if (!PositionsProvider.TryGet(positionId, out var item))
             return;
         // The vendor's CalculatePnL reads the position's P/L from the store.
         item.WriteFromProfit(profit);
@@ -278,15 +278,15 @@ internal class ValvatixClient
     // An order's first report is a full update; its later status changes and fills are written into the stored order.
     private void OnOrderUpdate(OrderUpdate update)
     {
-        if (!OrdersProvider.낿(update.UniqueId, out var order))
-            OrdersProvider.낿(update.UniqueId, order = new ValvatixOrderResponse());
+        if (!OrdersProvider.TryGet(update.UniqueId, out var order))
+            OrdersProvider.Add(update.UniqueId, order = new ValvatixOrderResponse());
         order.WriteFromUpdate(update);
         orderHandlers?.Invoke(order);
     }
 
     private void OnOrderStatus(OrderUpdateStatus status)
     {
-        if (!OrdersProvider.낿(status.UniqueId, out var order))
+        if (!OrdersProvider.TryGet(status.UniqueId, out var order))
             return;
         order.WriteFromUpdate(status);
         orderHandlers?.Invoke(order);
@@ -294,7 +294,7 @@ internal class ValvatixClient
 
     private void OnOrderTrade(OrderUpdateTrade trade)
     {
-        if (!OrdersProvider.낿(trade.UniqueId, out var order))
+        if (!OrdersProvider.TryGet(trade.UniqueId, out var order))
             return;
         order.WriteFromUpdate(trade);
         orderHandlers?.Invoke(order);

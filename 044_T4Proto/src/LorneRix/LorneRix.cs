@@ -269,7 +269,7 @@ public partial class LorneRix : Vendor
         var resultList = new List<MessageAccount>();
 
         // Get accounts
-        var accountSummaries = _valvatixClient.AccountsProvider.낿();
+        var accountSummaries = _valvatixClient.AccountsProvider.GetAll();
         foreach (var accountSummary in accountSummaries)
         {
             resultList.Add(ProcessGetMessageAccount(accountSummary));
@@ -603,7 +603,7 @@ public partial class LorneRix : Vendor
     /// </summary>
     public override PnL CalculatePnL(PnLRequestParameters parameters)
     {
-        if (string.IsNullOrEmpty(parameters.PositionId) || !_valvatixClient.PositionsProvider.낿(parameters.PositionId, out var protoPosition))
+        if (string.IsNullOrEmpty(parameters.PositionId) || !_valvatixClient.PositionsProvider.TryGet(parameters.PositionId, out var protoPosition))
             return base.CalculatePnL(parameters);
 
         var pnLItem = new PnLItem()
@@ -659,7 +659,7 @@ public partial class LorneRix : Vendor
         var positions = new List<MessageOpenPosition>();
 
         // Positions with zero quantity are left out, which matches how OnPosition closes them.
-        foreach (var position in _valvatixClient.PositionsProvider.낿().Where(p => p.Quantity != 0))
+        foreach (var position in _valvatixClient.PositionsProvider.GetAll().Where(p => p.Quantity != 0))
         {
             positions.Add(ProcessGetMessageOpenPositionInfo(position));
         }
@@ -673,7 +673,7 @@ public partial class LorneRix : Vendor
 
         // Only orders in the Opened state count as pending. Filled, cancelled and refused orders
         // stay in the provider but are not listed.
-        var orders = _valvatixClient.OrdersProvider.낿().Where(o => o.OrderStatus == OrderStatus.Opened);
+        var orders = _valvatixClient.OrdersProvider.GetAll().Where(o => o.OrderStatus == OrderStatus.Opened);
 
         foreach (var order in orders)
         {
@@ -867,7 +867,7 @@ public partial class LorneRix : Vendor
         if (!_symbolsByProtoID.TryGetValue(parameters.SymbolId, out var symbol))
             return result;
 
-        if (!_valvatixClient.OrdersProvider.낿(parameters.OrderId, out var protoOrder))
+        if (!_valvatixClient.OrdersProvider.TryGet(parameters.OrderId, out var protoOrder))
             return result;
 
         // Not support SL or TP updating
@@ -970,7 +970,7 @@ public partial class LorneRix : Vendor
     {
         var unexpectedError = TradingOperationResult.CreateError(parameters.RequestId, "Unexpected status received from server");
 
-        if (!_valvatixClient.OrdersProvider.낿(parameters.OrderId, out var protoOrder))
+        if (!_valvatixClient.OrdersProvider.TryGet(parameters.OrderId, out var protoOrder))
             return unexpectedError;
 
         if (!_symbolsByProtoID.TryGetValue(protoOrder.SymbolId, out var symbol))

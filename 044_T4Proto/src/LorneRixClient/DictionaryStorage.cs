@@ -12,23 +12,23 @@ internal class DictionaryStorage<T0> : IItemStorage<T0>
         items = new System.Collections.Concurrent.ConcurrentDictionary<string, T0>();
     }
 
-    public virtual bool 낿(string key, out T0 item)
+    public virtual bool TryGet(string key, out T0 item)
     {
         return items.TryGetValue(key, out item);
     }
 
-    public void 낿(string key, T0 item)
+    public void Add(string key, T0 item)
     {
         // The indexer overwrites, unlike OrderStorage, which keeps the first order added.
         items[key] = item;
     }
 
-    public bool 낒(string key, out T0 item)
+    public bool TryRemove(string key, out T0 item)
     {
         return items.TryRemove(key, out item);
     }
 
-    public virtual System.Collections.Generic.IList<T0> 낿()
+    public virtual System.Collections.Generic.IList<T0> GetAll()
     {
         return System.Linq.Enumerable.ToList(items.Values);
     }

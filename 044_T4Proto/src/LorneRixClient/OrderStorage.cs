@@ -31,7 +31,7 @@ internal class OrderStorage : IItemStorage<BrokerOrder>
     /// <summary>
     /// Looks in settled orders first, then the buffer, so a key in either map is found.
     /// </summary>
-    public virtual bool 낿(string key, out BrokerOrder order)
+    public virtual bool TryGet(string key, out BrokerOrder order)
     {
         if (!orders.TryGetValue(key, out order) && !bufferedOrders.TryGetValue(key, out order))
         {
@@ -40,7 +40,7 @@ internal class OrderStorage : IItemStorage<BrokerOrder>
         return true;
     }
 
-    public void 낿(string key, BrokerOrder order)
+    public void Add(string key, BrokerOrder order)
     {
         // Historical orders skip the buffer even while buffering and go straight to the settled
         // map.
@@ -54,7 +54,7 @@ internal class OrderStorage : IItemStorage<BrokerOrder>
         orders.TryAdd(key, order);
     }
 
-    public bool 낒(string key, out BrokerOrder order)
+    public bool TryRemove(string key, out BrokerOrder order)
     {
         // Removes from whichever map holds the key, checking settled orders first.
         if (!orders.TryRemove(key, out order) && !bufferedOrders.TryRemove(key, out order))
@@ -67,7 +67,7 @@ internal class OrderStorage : IItemStorage<BrokerOrder>
     /// <summary>
     /// Returns only settled orders, so buffered orders stay unseen until FlushBuffer moves them.
     /// </summary>
-    public virtual System.Collections.Generic.IList<BrokerOrder> 낿()
+    public virtual System.Collections.Generic.IList<BrokerOrder> GetAll()
     {
         return System.Linq.Enumerable.ToList(orders.Values);
     }
