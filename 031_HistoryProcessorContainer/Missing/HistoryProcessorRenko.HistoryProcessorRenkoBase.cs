@@ -23,17 +23,17 @@ internal abstract class HistoryProcessorRenkoBase : 냭.RenkoBuilder
     // Repaints the current brick from an item (the subclasses call it with the last history item).
     protected void CalculateBarPrices(IHistoryItem item) => HandleUpdatedHistoryItem(item);
     // Starts the current brick at a price.
-    protected void CalculateBarPrices(double open, double volume, double quoteAssetVolume, long ticksLeft, double openInterest, double fundingRate) => 낿(open, volume, quoteAssetVolume, ticksLeft, openInterest, fundingRate);
-    protected void GetOHLCFromItem(IHistoryItem item, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate) => 낿(item, out price, out volume, out quoteAssetVolume, out openInterest, out fundingRate);
+    protected void CalculateBarPrices(double open, double volume, double quoteAssetVolume, long ticksLeft, double openInterest, double fundingRate) => StartCurrentBar(open, volume, quoteAssetVolume, ticksLeft, openInterest, fundingRate);
+    protected void GetOHLCFromItem(IHistoryItem item, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate) => GetItemValues(item, out price, out volume, out quoteAssetVolume, out openInterest, out fundingRate);
     // Whether the item is complete (a finished bar), the RenkoBuilder check the last item of a history passes before it is used.
-    protected bool IsSessionStarted(IHistoryItem item) => 낒(item);
-    protected void SetCurrentBar(IList<IHistoryItem> items, bool replaceFirst) => 낿(items, replaceFirst);
+    protected bool IsSessionStarted(IHistoryItem item) => IsItemComplete(item);
+    protected void SetCurrentBar(IList<IHistoryItem> items, bool replaceFirst) => AppendCurrentBar(items, replaceFirst);
     // Resets the tracked extremes of the current brick once bricks closed.
-    protected void FillBaseItem() => 낒();
-    protected void CalculateBar(IList<IHistoryItem> items, Trend trend) => 낿(items, trend);
-    protected void CalculateBar(IList<IHistoryItem> items, double volume, double quoteAssetVolume) => 낿(items, volume, quoteAssetVolume);
-    protected void CalculateBar(IList<IHistoryItem> items) => 낿(items);
-    protected double BrickSizeValue(Trend trend) => 낿(trend);
+    protected void FillBaseItem() => ResetCurrentBarExtremes();
+    protected void CalculateBar(IList<IHistoryItem> items, Trend trend) => AddBrick(items, trend);
+    protected void CalculateBar(IList<IHistoryItem> items, double volume, double quoteAssetVolume) => AddVolume(items, volume, quoteAssetVolume);
+    protected void CalculateBar(IList<IHistoryItem> items) => SpreadBrickTimes(items);
+    protected double BrickSizeValue(Trend trend) => GetBrickOffset(trend);
 
     protected IHistoryItem BaseItem { get => _lastItem; set => _lastItem = value; }
     protected HistoryItemBar _baseItemBar => _baseBar;

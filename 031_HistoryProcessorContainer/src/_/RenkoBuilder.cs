@@ -67,7 +67,7 @@ abstract class RenkoBuilder : IDisposable
 		_sessionHigh = double.MinValue;
 		_sessionLow = double.MaxValue;
 
-		낒();
+		ResetCurrentBarExtremes();
 	}
 	
 	public abstract IList<IHistoryItem> 낿(IList<IHistoryItem> history, int progressPercent);
@@ -112,8 +112,8 @@ abstract class RenkoBuilder : IDisposable
 		}
 		else
 		{
-			this.낿(args.HistoryItem, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate);
-			this.낿(price, volume, quoteAssetVolume, args.HistoryItem.TicksLeft, openInterest, fundingRate);
+			this.GetItemValues(args.HistoryItem, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate);
+			this.StartCurrentBar(price, volume, quoteAssetVolume, args.HistoryItem.TicksLeft, openInterest, fundingRate);
 		}
 
 		if (BuildCurrentBar)
@@ -124,7 +124,7 @@ abstract class RenkoBuilder : IDisposable
 			{
 				list.Add(CurrentRenkoBar);
 
-				낒();
+				ResetCurrentBarExtremes();
 			}
 		}
 
@@ -136,7 +136,7 @@ abstract class RenkoBuilder : IDisposable
 	
 	public abstract IHistoryItem 낿(IHistoryItem historyItem);
 	
-	protected void 낿(IList<IHistoryItem> items, Trend trend)
+	protected void AddBrick(IList<IHistoryItem> items, Trend trend)
 	{
 		this.낿(out double open, out double high, out double low, out double close, trend);
 		
@@ -187,7 +187,7 @@ abstract class RenkoBuilder : IDisposable
 		_lastTrend = trend;
 	}
 	
-	protected void 낿(IList<IHistoryItem> items, bool replaceFirst)
+	protected void AppendCurrentBar(IList<IHistoryItem> items, bool replaceFirst)
 	{
 		if (CurrentRenkoBar == null)
 		{
@@ -212,7 +212,7 @@ abstract class RenkoBuilder : IDisposable
 		_currentBarAppended = true;
 	}
 	
-	protected double 낿(Trend trend)
+	protected double GetBrickOffset(Trend trend)
 	{
 		
 		// Offsets apply only when both wicks are used. Otherwise the offset is 0.
@@ -258,7 +258,7 @@ abstract class RenkoBuilder : IDisposable
 		}
 	}
 
-	protected void 낿(double open, double volume, double quoteAssetVolume, long newTicksLeft, double openInterest, double fundingRate)
+	protected void StartCurrentBar(double open, double volume, double quoteAssetVolume, long newTicksLeft, double openInterest, double fundingRate)
 	{
 		CurrentRenkoBar = new HistoryItemBar
 		{
@@ -285,7 +285,7 @@ abstract class RenkoBuilder : IDisposable
 		낞냲 = true;
 	}
 
-	protected void 낿(IHistoryItem historyItem, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate)
+	protected void GetItemValues(IHistoryItem historyItem, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate)
 	{
 		// An unsupported history type hits the default case and returns with price left as NaN.
 		price = double.NaN;
@@ -334,7 +334,7 @@ abstract class RenkoBuilder : IDisposable
 		quoteAssetVolume = historyItem[PriceType.QuoteAssetVolume];
 	}
 
-	protected void 낿(IList<IHistoryItem> items, double volume, double quoteAssetVolume)
+	protected void AddVolume(IList<IHistoryItem> items, double volume, double quoteAssetVolume)
 	{
 		// Volume goes to the last brick closed by this update, or to the current bar if none
 		// closed. Each call counts one tick.
@@ -353,7 +353,7 @@ abstract class RenkoBuilder : IDisposable
 		}
 	}
 
-	protected void 낿(IList<IHistoryItem> items)
+	protected void SpreadBrickTimes(IList<IHistoryItem> items)
 	{
 		// Applies only to non-tick periods, when there are bricks and the previous item is a bar.
 		if (_lastItem is not HistoryItemBar historyItemBar || items.Count == 0 || _isTickPeriod)
@@ -381,13 +381,13 @@ abstract class RenkoBuilder : IDisposable
 		}
 	}
 
-	protected void 낒()
+	protected void ResetCurrentBarExtremes()
 	{
 		_currentBarHigh = double.MinValue;
 		_currentBarLow = double.MaxValue;
 	}
 	
-	protected bool 낒(IHistoryItem historyItem)
+	protected bool IsItemComplete(IHistoryItem historyItem)
 	{
 		if (Period.BasePeriod == BasePeriod.Tick)
 		{
