@@ -118,56 +118,6 @@ namespace 낭
             Subscribe = subscribe;
         }
     }
-
-    /// <summary>The Hangul-named members the trading side calls on the part's clear-named classes.</summary>
-    internal static class TradingMembers
-    {
-        // Order-service client events.
-        internal static void 낿(this ValratecOrderServiceClient client, BalanceReceivedHandler handler) => client.BalanceUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, BalanceReceivedHandler handler) => client.BalanceUpdated -= handler;
-        internal static void 낿(this ValratecOrderServiceClient client, EntityReceivedHandler handler) => client.FillsUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, EntityReceivedHandler handler) => client.FillsUpdated -= handler;
-        internal static void 낿(this ValratecOrderServiceClient client, UpdateReceivedHandler handler) => client.PositionSetUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, UpdateReceivedHandler handler) => client.PositionSetUpdated -= handler;
-        internal static void 낿(this ValratecOrderServiceClient client, NotificationReceivedHandler handler) => client.StrategyEventsUpdated += handler;
-        internal static void 낒(this ValratecOrderServiceClient client, NotificationReceivedHandler handler) => client.StrategyEventsUpdated -= handler;
-
-        // Balances.
-        internal static bool 낿(this AccountState balance, AccountState other) => balance.HasSameBalances(other);
-
-        // Strategy-id source.
-        internal static bool 낿(this ValratecQueryLastDataResult source, CancellationToken token, out string error) => source.TryInitialize(token, out error);
-        internal static long? 낒(this ValratecQueryLastDataResult source, CancellationToken token, out string error) => source.Next(token, out error);
-
-        // Order store.
-        internal static IList<StrategyOrder> 낿(this StrategyTracker store, StrategyEvent[] updates) => store.ProcessUpdates(updates);
-        internal static bool 낿(this StrategyTracker store, string orderId, out StrategyOrder order) => store.TryGetOrder(orderId, out order);
-
-        // Positions.
-        internal static void 낿(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionUpdated += handler;
-        internal static void 낒(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionUpdated -= handler;
-        internal static void 낭(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionRemoved += handler;
-        internal static void 넌(this ValratecPositionsCache cache, Action<ValratecPositionsCacheEntry> handler) => cache.PositionRemoved -= handler;
-        internal static void 낿(this ValratecPositionsCache cache, PositionSet positionSet) => cache.ApplyChanges(positionSet);
-
-        // Brackets of positions.
-        internal static void 낿(this PositionBracketsStore store, string positionId, string symbolId) => store.Add(positionId, symbolId);
-        internal static void 낿(this PositionBracketsStore store, string positionId) => store.Remove(positionId);
-        internal static bool 낿(this PositionBracketsStore store, string positionId, out PositionBrackets brackets) => store.TryGet(positionId, out brackets);
-        internal static void 낿(this PositionBracketsStore store, StrategyOrder order) => store.Update(order);
-        internal static string[] 낿(this PositionBrackets brackets) => brackets.GetStopLossIds();
-        internal static string[] 낒(this PositionBrackets brackets) => brackets.GetTakeProfitIds();
-        internal static void 낿(this PositionBrackets brackets, string strategyId) => brackets.AddTakeProfit(strategyId);
-        internal static void 낒(this PositionBrackets brackets, string strategyId) => brackets.AddStopLoss(strategyId);
-        internal static void 낭(this PositionBrackets brackets, string strategyId) => brackets.SetBrackets(strategyId);
-
-        // PnL calculators.
-        internal static void 낿(this PositionCalculatorStore store) => store.Clear();
-        internal static void 낿(this PositionCalculatorStore store, string symbolId, PositionEntry position) => store.Add(symbolId, position);
-        internal static bool 낿(this PositionCalculatorStore store, string symbolId, out PositionCalculator calculator) => store.TryGet(symbolId, out calculator);
-        internal static void 낿(this PositionCalculator calculator, ValratecOrderUpdateModel orderEvent) => calculator.Add(orderEvent);
-        internal static bool 낿(this PositionCalculator calculator, ValratecOrderUpdateModel orderEvent, 낭넃 definition, out double pnl) => calculator.TryCalculateRealizedPnl(orderEvent, definition, out pnl);
-    }
 }
 
 namespace 넌

@@ -79,7 +79,7 @@ namespace 낭
                     int? paramCount = strategy.StrategyParams?.Length;
                     if (paramCount > 0)
                     {
-                        this.orderStore.낿(strategy.StrategyParams);
+                        this.orderStore.ProcessUpdates(strategy.StrategyParams);
                     }
                 }
             }
@@ -100,7 +100,7 @@ namespace 낭
                     // created with.
                     if (positionSet.PositionSetType.GetValueOrDefault() == ValratecPositionSetType.STMT)
                     {
-                        this.positionTracker.낿(positionSet);
+                        this.positionTracker.ApplyChanges(positionSet);
                     }
                 }
             }
@@ -114,7 +114,7 @@ namespace 낭
             this.LoadPositionHistory(token, positionSets, orderEvents);
             foreach (ValratecPositionsCacheEntry position in this.positionTracker.PositionsCache.Values)
             {
-                this.bracketTracker.낿(position.PositionId, position.Symbol);
+                this.bracketTracker.Add(position.PositionId, position.Symbol);
             }
             return ConnectionResult.CreateSuccess(a.v.냦(), null);
         }
@@ -124,15 +124,15 @@ namespace 낭
             {
                 // The same method groups are removed in Disconnect. Delegates built from the same
                 // method and target compare equal, so the removal matches these subscriptions.
-                this.client.낿(new BalanceReceivedHandler(this.OnUpdate));
-                this.client.낿(new EntityReceivedHandler(this.OnUpdate));
-                this.client.낿(new UpdateReceivedHandler(this.OnUpdate));
-                this.client.낿(new NotificationReceivedHandler(this.OnUpdate));
+                this.client.BalanceUpdated += new BalanceReceivedHandler(this.OnUpdate);
+                this.client.FillsUpdated += new EntityReceivedHandler(this.OnUpdate);
+                this.client.PositionSetUpdated += new UpdateReceivedHandler(this.OnUpdate);
+                this.client.StrategyEventsUpdated += new NotificationReceivedHandler(this.OnUpdate);
             }
             if (this.positionTracker != null)
             {
-                this.positionTracker.낿(new Action<ValratecPositionsCacheEntry>(this.OnPositionUpdated));
-                this.positionTracker.낭(new Action<ValratecPositionsCacheEntry>(this.OnPositionClosed));
+                this.positionTracker.PositionUpdated += new Action<ValratecPositionsCacheEntry>(this.OnPositionUpdated);
+                this.positionTracker.PositionRemoved += new Action<ValratecPositionsCacheEntry>(this.OnPositionClosed);
             }
             base.OnConnected(token);
         }
@@ -140,15 +140,15 @@ namespace 낭
         {
             if (this.client != null)
             {
-                this.client.낒(new BalanceReceivedHandler(this.OnUpdate));
-                this.client.낒(new EntityReceivedHandler(this.OnUpdate));
-                this.client.낒(new UpdateReceivedHandler(this.OnUpdate));
-                this.client.낒(new NotificationReceivedHandler(this.OnUpdate));
+                this.client.BalanceUpdated -= new BalanceReceivedHandler(this.OnUpdate);
+                this.client.FillsUpdated -= new EntityReceivedHandler(this.OnUpdate);
+                this.client.PositionSetUpdated -= new UpdateReceivedHandler(this.OnUpdate);
+                this.client.StrategyEventsUpdated -= new NotificationReceivedHandler(this.OnUpdate);
             }
             if (this.positionTracker != null)
             {
-                this.positionTracker.낒(new Action<ValratecPositionsCacheEntry>(this.OnPositionUpdated));
-                this.positionTracker.넌(new Action<ValratecPositionsCacheEntry>(this.OnPositionClosed));
+                this.positionTracker.PositionUpdated -= new Action<ValratecPositionsCacheEntry>(this.OnPositionUpdated);
+                this.positionTracker.PositionRemoved -= new Action<ValratecPositionsCacheEntry>(this.OnPositionClosed);
                 // The tracker is disposed only after its handlers are detached.
                 this.positionTracker.Dispose();
             }
@@ -343,7 +343,7 @@ namespace 낭
             // brackets already recorded for that position before anything is sent.
             if (request != null && (request.IsPotentialStopLoss || request.IsPotentialTakeProfit))
             {
-                if (this.bracketTracker.낿(parameters.PositionId, out brackets))
+                if (this.bracketTracker.TryGet(parameters.PositionId, out brackets))
                 {
                     // A position that already has a full bracket set takes no further bracket
                     // orders.
@@ -370,7 +370,7 @@ namespace 낭
                         {
                             // Adding a stop-loss next to an existing take-profit collects the
                             // take-profit strategies. The branch below does the reverse.
-                            foreach (string strategyId in brackets.낒())
+                            foreach (string strategyId in brackets.GetTakeProfitIds())
                             {
                                 OrderStrategy strategy;
                                 if (this.orderStore.OpenStrategies.TryGetValue(strategyId, out strategy))
@@ -381,7 +381,7 @@ namespace 낭
                         }
                         else if (request.IsPotentialTakeProfit)
                         {
-                            foreach (string strategyId in brackets.낿())
+                            foreach (string strategyId in brackets.GetStopLossIds())
                             {
                                 OrderStrategy strategy;
                                 if (this.orderStore.OpenStrategies.TryGetValue(strategyId, out strategy))
@@ -419,7 +419,7 @@ namespace 낭
                             string newStrategyId = placeResult.Messages.FirstOrDefault((StrategyIdResponse message) => message.StrategyId != null)?.StrategyId;
                             if (!string.IsNullOrEmpty(newStrategyId))
                             {
-                                brackets.낭(newStrategyId);
+                                brackets.SetBrackets(newStrategyId);
                             }
                             if (placeResult.IsSuccess)
                             {
@@ -449,11 +449,11 @@ namespace 낭
                         {
                             if (request.IsPotentialStopLoss)
                             {
-                                brackets.낒(strategyId);
+                                brackets.AddStopLoss(strategyId);
                             }
                             else if (request.IsPotentialTakeProfit)
                             {
-                                brackets.낿(strategyId);
+                                brackets.AddTakeProfit(strategyId);
                             }
                         }
                     }
@@ -520,7 +520,7 @@ namespace 낭
             TradingOperationResult result = TradingOperationResult.CreateError(parameters.RequestId, a.v.낒냴());
             StrategyOrder order;
             MessageOpenOrder openOrder;
-            if (this.orderStore.낿(parameters.OrderId, out order) && this.TryCreateOpenOrder(order, out openOrder))
+            if (this.orderStore.TryGetOrder(parameters.OrderId, out order) && this.TryCreateOpenOrder(order, out openOrder))
             {
                 낭냝 request = new 낭냝(order.StrategyKind)
                 {
@@ -631,7 +631,7 @@ namespace 낭
         {
             // A balance is stored and pushed only when its currency is new or the comparison
             // reports a change. This avoids repeating identical account messages.
-            if (!this.balances.TryGetValue(balance.Currency, out AccountState existing) || !existing.낿(balance))
+            if (!this.balances.TryGetValue(balance.Currency, out AccountState existing) || !existing.HasSameBalances(balance))
             {
                 this.balances[balance.Currency] = balance;
                 // The link cached by GetAccounts is reused here, so pushed updates keep the link
@@ -643,7 +643,7 @@ namespace 낭
         {
             foreach (PositionSet positionSet in update.PositionSetUpdates)
             {
-                this.positionTracker.낿(positionSet);
+                this.positionTracker.ApplyChanges(positionSet);
             }
         }
         private void OnUpdate(AccountOrderUpdatesResponse update)
@@ -658,9 +658,9 @@ namespace 낭
                 PositionCalculator calculator;
                 // The trade above takes its PnL before this event is applied to the calculator, so
                 // the event is never counted into its own result.
-                if (this.pnlCalculators.낿(orderEvent.Symbol, out calculator))
+                if (this.pnlCalculators.TryGet(orderEvent.Symbol, out calculator))
                 {
-                    calculator.낿(orderEvent);
+                    calculator.Add(orderEvent);
                 }
             }
         }
@@ -668,9 +668,9 @@ namespace 낭
         {
             // Every changed order passes through the bracket tracker before its status is
             // examined.
-            foreach (StrategyOrder order in this.orderStore.낿(update.ParamUpdates))
+            foreach (StrategyOrder order in this.orderStore.ProcessUpdates(update.ParamUpdates))
             {
-                this.bracketTracker.낿(order);
+                this.bracketTracker.Update(order);
                 MessageOpenOrder openOrder = null;
                 MessageOrderHistory history = null;
                 if (order.OrderStatus != null)
@@ -734,7 +734,7 @@ namespace 낭
                 return;
             }
             base.PushMessage(openPosition);
-            this.bracketTracker.낿(position.PositionId, openPosition.SymbolId);
+            this.bracketTracker.Add(position.PositionId, openPosition.SymbolId);
         }
         private void OnPositionClosed(ValratecPositionsCacheEntry position)
         {
@@ -742,7 +742,7 @@ namespace 낭
             {
                 PositionId = position.PositionId
             });
-            this.bracketTracker.낿(position.PositionId);
+            this.bracketTracker.Remove(position.PositionId);
         }
         public override TradesHistoryMetadata GetTradesMetadata()
         {
@@ -773,7 +773,7 @@ namespace 낭
             {
                 DateTime? transactionTime = orderEvent.TransactionTime;
                 PositionCalculator calculator;
-                if (!this.pnlCalculators.낿(orderEvent.Symbol, out calculator))
+                if (!this.pnlCalculators.TryGet(orderEvent.Symbol, out calculator))
                 {
                     calculator = null;
                 }
@@ -792,7 +792,7 @@ namespace 낭
                 }
                 // The calculator is fed after the trade is built, for the same reason as
                 // in the live update path.
-                calculator?.낿(orderEvent);
+                calculator?.Add(orderEvent);
             }
             return trades;
         }
@@ -1123,7 +1123,7 @@ namespace 낭
                 PositionCalculator calculator;
                 // Gross PnL is attached only when a calculator, the symbol and a computed value
                 // are all available.
-                if (this.pnlCalculators.낿(trade.SymbolId, out calculator) && this.TryGetSymbol(orderEvent.Symbol, out 낭넃 symbol) && calculator.낿(orderEvent, symbol, out double pnl))
+                if (this.pnlCalculators.TryGet(trade.SymbolId, out calculator) && this.TryGetSymbol(orderEvent.Symbol, out 낭넃 symbol) && calculator.TryCalculateRealizedPnl(orderEvent, symbol, out double pnl))
                 {
                     trade.GrossPnl = new PnLItem
                     {
@@ -1412,7 +1412,7 @@ namespace 낭
         {
             // The calculators are reset first, so repeated calls from Connect and GetTrades do not
             // apply the same edits and events twice.
-            this.pnlCalculators.낿();
+            this.pnlCalculators.Clear();
             if (positionSets != null)
             {
                 // Value throws if a set has no type. Only start-of-day sets seed the calculators.
@@ -1437,7 +1437,7 @@ namespace 낭
                             positions.Sort((PositionEntry left, PositionEntry right) => left.Id.CompareTo(right.Id));
                             foreach (PositionEntry position in positions)
                             {
-                                this.pnlCalculators.낿(symbolGroup.Key, position);
+                                this.pnlCalculators.Add(symbolGroup.Key, position);
                             }
                         }
                     }
@@ -1449,9 +1449,9 @@ namespace 낭
             {
                 foreach (ValratecOrderUpdateModel orderEvent in orderEvents)
                 {
-                    if (this.pnlCalculators.낿(orderEvent.Symbol, out PositionCalculator calculator))
+                    if (this.pnlCalculators.TryGet(orderEvent.Symbol, out PositionCalculator calculator))
                     {
-                        calculator.낿(orderEvent);
+                        calculator.Add(orderEvent);
                     }
                 }
             }

@@ -45,7 +45,7 @@ namespace 낭 {
         SubscribeStrategyEvents(cancellationToken, out error) &&
         SubscribeFills(cancellationToken, out error) &&
         SubscribePositions(cancellationToken, out error) &&
-        _orderIdSource.낿(cancellationToken, out error);
+        _orderIdSource.TryInitialize(cancellationToken, out error);
     }
 
     internal 낭냴 낒(CancellationToken cancellationToken, out string error) {
@@ -168,7 +168,7 @@ namespace 낭 {
     ) {
       // Each new submission takes a fresh SoeId from the order id source; when none comes back the
       // request is never sent and error keeps the source's message.
-      long? soeId = _orderIdSource.낒(cancellationToken, out error);
+      long? soeId = _orderIdSource.Next(cancellationToken, out error);
       if (!soeId.HasValue)
         return null;
 
@@ -260,7 +260,7 @@ namespace 낭 {
       CancellationToken cancellationToken,
       out string error
     ) {
-      long? soeId = _orderIdSource.낒(cancellationToken, out error);
+      long? soeId = _orderIdSource.Next(cancellationToken, out error);
       if (!soeId.HasValue)
         return null;
 
