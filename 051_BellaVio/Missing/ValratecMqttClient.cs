@@ -65,19 +65,19 @@ namespace 낭
 
         public TimeSpan RoundTripTime { get; internal set; }
 
-        internal void 낿(SymbolEventHandler handler) => TradeReceived += handler;
-        internal void 낒(SymbolEventHandler handler) => TradeReceived -= handler;
-        internal void 낿(QuoteReceivedHandler handler) => QuoteReceived += handler;
-        internal void 낒(QuoteReceivedHandler handler) => QuoteReceived -= handler;
-        internal void 낿(ItemsReceivedHandler handler) => DepthSnapshotReceived += handler;
-        internal void 낒(ItemsReceivedHandler handler) => DepthSnapshotReceived -= handler;
-        internal void 낿(ItemReceivedHandler handler) => DepthLevelReceived += handler;
-        internal void 낒(ItemReceivedHandler handler) => DepthLevelReceived -= handler;
-        internal void 낿(SymbolUpdateHandler handler) => StatisticsReceived += handler;
-        internal void 낒(SymbolUpdateHandler handler) => StatisticsReceived -= handler;
+        internal void AddHandler(SymbolEventHandler handler) => TradeReceived += handler;
+        internal void RemoveHandler(SymbolEventHandler handler) => TradeReceived -= handler;
+        internal void AddHandler(QuoteReceivedHandler handler) => QuoteReceived += handler;
+        internal void RemoveHandler(QuoteReceivedHandler handler) => QuoteReceived -= handler;
+        internal void AddHandler(ItemsReceivedHandler handler) => DepthSnapshotReceived += handler;
+        internal void RemoveHandler(ItemsReceivedHandler handler) => DepthSnapshotReceived -= handler;
+        internal void AddHandler(ItemReceivedHandler handler) => DepthLevelReceived += handler;
+        internal void RemoveHandler(ItemReceivedHandler handler) => DepthLevelReceived -= handler;
+        internal void AddHandler(SymbolUpdateHandler handler) => StatisticsReceived += handler;
+        internal void RemoveHandler(SymbolUpdateHandler handler) => StatisticsReceived -= handler;
 
         /// <summary>Connects, subscribes to the out-topic and waits for SERVER_READY.</summary>
-        public virtual bool 낿(CancellationToken token, out string error)
+        public virtual bool Connect(CancellationToken token, out string error)
         {
             try
             {
@@ -115,7 +115,7 @@ namespace 낭
         }
 
         /// <summary>Sets the server's update rate cap.</summary>
-        internal bool 낿(int maxUpdatesPerSecond, CancellationToken token, out string error)
+        internal bool SetMaxUpdatesPerSecond(int maxUpdatesPerSecond, CancellationToken token, out string error)
         {
             ResponseSet<ResponseMessage> result = Send<ResponseMessage>(new UpdateRateRequest { MaxUpdatesPerSecond = maxUpdatesPerSecond }, token);
             error = result.FormattedError;
@@ -123,7 +123,7 @@ namespace 낭
         }
 
         /// <summary>Drops the waiters and disconnects.</summary>
-        public virtual void 낿()
+        public virtual void Disconnect()
         {
             waiters.Clear();
             subscriptionBatcher.Stop();
@@ -148,57 +148,57 @@ namespace 낭
         }
 
         /// <summary>Futures of an exchange's group.</summary>
-        internal FuturesSymbol[] 낒(string group, string exchange, CancellationToken token)
+        internal FuturesSymbol[] GetFutures(string group, string exchange, CancellationToken token)
         {
             var result = Send<SymbolsResponse>(new SymbolOrGroupRequest { Exchange = exchange, SymbolOrGroup = group }, token);
             return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
         }
 
         /// <summary>Symbol search.</summary>
-        internal SearchResult 낿(string filter, int maxCount, CancellationToken token)
+        internal SearchResult SearchSymbols(string filter, int maxCount, CancellationToken token)
         {
             var result = Send<SearchResponse>(new SymbolSearchRequest { MaxCount = maxCount, PreferActive = true, SearchFilter = filter }, token);
             return result.Messages.FirstOrDefault()?.SearchResult;
         }
 
         /// <summary>Spreads of a market group.</summary>
-        internal FutureSpreadSymbol[] 낿(string root, string exchange, CancellationToken token)
+        internal FutureSpreadSymbol[] GetSpreads(string root, string exchange, CancellationToken token)
         {
             var result = Send<SymbolSpreadsResponse>(new MarketGroupRequest { Exchange = exchange, MarketGroup = root }, token);
             return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
         }
 
         /// <summary>Option groups of an underlier.</summary>
-        internal IEnumerable<string> 낿(string underlierId, CancellationToken token)
+        internal IEnumerable<string> GetOptionGroups(string underlierId, CancellationToken token)
         {
             var result = Send<GroupsResponse>(new SymbolRequest(underlierId), token);
             return ResponseExtensions.Collect(result, r => r.Groups).ToArray();
         }
 
         /// <summary>Options of an underlier's group (near the money, calls and puts).</summary>
-        internal 넌.넌냀[] 낭(string underlierId, string group, CancellationToken token)
+        internal 넌.넌냀[] GetOptions(string underlierId, string group, CancellationToken token)
         {
             var result = Send<SymbolListResponse>(new OptionChainRequest { ExchangeSymbol = underlierId, MarketGroup = group, OptionType = 2, NearMoney = true }, token);
             return ResponseExtensions.Collect(result, r => r.Symbols).ToArray();
         }
 
         /// <summary>Security definitions of the symbols.</summary>
-        internal 낭넃[] 낿(IEnumerable<string> symbolIds, CancellationToken token)
+        internal 낭넃[] GetDefinitions(IEnumerable<string> symbolIds, CancellationToken token)
         {
             var result = Send<SecurityDefinitionsResponse>(new SecurityDefinitionsRequest { Symbols = symbolIds.ToArray() }, token);
             return ResponseExtensions.Collect(result, r => r.Definitions).ToArray();
         }
 
         /// <summary>Tick-bar series (one per indicator label) of the last <paramref name="count"/> bars.</summary>
-        internal IndicatorData[] 낿(string symbolId, int ticksCount, long count, CancellationToken token, out string error)
+        internal IndicatorData[] LoadTickBars(string symbolId, int ticksCount, long count, CancellationToken token, out string error)
             => LoadIndicators(new IndicatorsHistoryRequest(symbolId, count) { TicksCount = ticksCount }, token, out error);
 
         /// <summary>Time-bar series (one per indicator label) of the last <paramref name="count"/> bars.</summary>
-        internal IndicatorData[] 낿(string symbolId, int periodMultiplier, ValratecHistoryPeriod period, long count, CancellationToken token, out string error)
+        internal IndicatorData[] LoadTimeBars(string symbolId, int periodMultiplier, ValratecHistoryPeriod period, long count, CancellationToken token, out string error)
             => LoadIndicators(new IndicatorsHistoryRequest(symbolId, count) { Period = period, PeriodMultiplier = periodMultiplier }, token, out error);
 
         /// <summary>Trades of a range, at most <paramref name="limit"/>, earliest first.</summary>
-        internal TradeRecord[] 낿(string symbolId, DateTime from, DateTime to, int limit, CancellationToken token, out string error)
+        internal TradeRecord[] LoadTrades(string symbolId, DateTime from, DateTime to, int limit, CancellationToken token, out string error)
         {
             var request = new TimeAndSalesRequest
             {
@@ -219,12 +219,12 @@ namespace 낭
             return ResponseExtensions.Collect(result, r => r.Result?.SelectMany(item => item.Trades ?? Array.Empty<TradeRecord>())).ToArray();
         }
 
-        internal void 낭(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Quote, true);
-        internal void 넌(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Last, true);
-        internal void 낒(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Level2, true);
-        internal void 냎(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Quote, false);
-        internal void 낰(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Last, false);
-        internal void 냶(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Level2, false);
+        internal void SubscribeQuotes(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Quote, true);
+        internal void SubscribeTrades(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Last, true);
+        internal void SubscribeDepth(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Level2, true);
+        internal void UnsubscribeQuotes(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Quote, false);
+        internal void UnsubscribeTrades(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Last, false);
+        internal void UnsubscribeDepth(string symbolId, CancellationToken token) => Subscribe(symbolId, ValratecSubscriptionType.Level2, false);
 
         private IndicatorData[] LoadIndicators(IndicatorsHistoryRequest request, CancellationToken token, out string error)
         {
@@ -299,7 +299,7 @@ namespace 낭
             {
                 string text = Encoding.UTF8.GetString(args.ApplicationMessage.Payload);
                 JContainer message = (JContainer)JToken.Parse(text);
-                낿(message, message.SelectToken(MessageField)?.ToString());
+                OnMessage(message, message.SelectToken(MessageField)?.ToString());
             }
             catch (Exception ex)
             {
@@ -309,7 +309,7 @@ namespace 낭
         }
 
         /// <summary>Routes one pushed message: the handshake, market data, or a reply to its waiter.</summary>
-        protected virtual void 낿(JContainer message, string messageType)
+        protected virtual void OnMessage(JContainer message, string messageType)
         {
             switch (messageType)
             {
@@ -363,10 +363,10 @@ namespace 낭
         }
 
         /// <summary>Sends a request of the order-service client ValratecOrderServiceClient and collects its replies.</summary>
-        internal ResponseSet<T> 낿<T>(OutgoingMessage request, CancellationToken token) where T : ResponseMessage, new() => Send<T>(request, token);
+        internal ResponseSet<T> Request<T>(OutgoingMessage request, CancellationToken token) where T : ResponseMessage, new() => Send<T>(request, token);
 
         /// <summary>Sends a request whose replies end as the waiter made by <paramref name="createWaiter"/> decides.</summary>
-        internal ResponseSet<T> 낿<T>(OutgoingMessage request, CancellationToken token, Func<long, ValratecResponseWaiter> createWaiter) where T : ResponseMessage, new()
+        internal ResponseSet<T> Request<T>(OutgoingMessage request, CancellationToken token, Func<long, ValratecResponseWaiter> createWaiter) where T : ResponseMessage, new()
             => Send<T>(() => Publish(request), request.MId, request.Message, token, createWaiter: createWaiter);
 
         private ResponseSet<T> Send<T>(OutgoingMessage request, CancellationToken token, TimeSpan? timeout = null, bool showDuration = true) where T : ResponseMessage, new()

@@ -34,7 +34,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			string error;
 			// When a maximum update rate is set, it is applied after the connection succeeds. A
 			// non-empty error from that step fails the connect.
-			if(!this.client.낿(token,out error))
+			if(!this.client.Connect(token,out error))
 			{
 				return ConnectionResult.CreateFail(error);
 			}
@@ -44,7 +44,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			}
 			if(this.client.ClientSettings.MaxUpdatesPerSecond.HasValue)
 			{
-				this.client.낿(this.client.ClientSettings.MaxUpdatesPerSecond.Value,token,out error);
+				this.client.SetMaxUpdatesPerSecond(this.client.ClientSettings.MaxUpdatesPerSecond.Value,token,out error);
 				if(token.IsCancellationRequested)
 				{
 					return ConnectionResult.CreateCancelled(a.v.냦());
@@ -62,11 +62,11 @@ internal class BellaVioMarketDataVendor:Vendor
 			{
 				// Each handler kind is registered here and removed in Disconnect with a matching
 				// delegate of the same type. The two lists must stay in step.
-				this.client.낿(new SymbolEventHandler(this.OnMarketData));
-				this.client.낿(new QuoteReceivedHandler(this.OnMarketData));
-				this.client.낿(new ItemsReceivedHandler(this.OnMarketData));
-				this.client.낿(new ItemReceivedHandler(this.OnMarketData));
-				this.client.낿(new SymbolUpdateHandler(this.OnMarketData));
+				this.client.AddHandler(new SymbolEventHandler(this.OnMarketData));
+				this.client.AddHandler(new QuoteReceivedHandler(this.OnMarketData));
+				this.client.AddHandler(new ItemsReceivedHandler(this.OnMarketData));
+				this.client.AddHandler(new ItemReceivedHandler(this.OnMarketData));
+				this.client.AddHandler(new SymbolUpdateHandler(this.OnMarketData));
 			}
 			base.OnConnected(token);
 		}
@@ -74,12 +74,12 @@ internal class BellaVioMarketDataVendor:Vendor
 		{
 			if(this.client!=null)
 			{
-				this.client.낒(new SymbolEventHandler(this.OnMarketData));
-				this.client.낒(new QuoteReceivedHandler(this.OnMarketData));
-				this.client.낒(new ItemsReceivedHandler(this.OnMarketData));
-				this.client.낒(new ItemReceivedHandler(this.OnMarketData));
-				this.client.낒(new SymbolUpdateHandler(this.OnMarketData));
-				this.client.낿();
+				this.client.RemoveHandler(new SymbolEventHandler(this.OnMarketData));
+				this.client.RemoveHandler(new QuoteReceivedHandler(this.OnMarketData));
+				this.client.RemoveHandler(new ItemsReceivedHandler(this.OnMarketData));
+				this.client.RemoveHandler(new ItemReceivedHandler(this.OnMarketData));
+				this.client.RemoveHandler(new SymbolUpdateHandler(this.OnMarketData));
+				this.client.Disconnect();
 			}
 			// The caches are cleared so a reconnect builds them again and repeats the exchange and
 			// asset messages.
@@ -126,7 +126,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				{
 					foreach(string group in kv.Value)
 					{
-						FuturesSymbol[] futures=this.client.낒(group,kv.Key,token);
+						FuturesSymbol[] futures=this.client.GetFutures(group,kv.Key,token);
 						if(futures!=null)
 						{
 							foreach(FuturesSymbol future in futures)
@@ -162,7 +162,7 @@ internal class BellaVioMarketDataVendor:Vendor
 		public override IList<MessageSymbolInfo> SearchSymbols(SearchSymbolsRequestParameters requestParameters)
 		{
 			List<MessageSymbolInfo> list=new List<MessageSymbolInfo>();
-			SearchResult result=this.client.낿(requestParameters.FilterName,100,requestParameters.CancellationToken);
+			SearchResult result=this.client.SearchSymbols(requestParameters.FilterName,100,requestParameters.CancellationToken);
 			if(result!=null)
 			{
 				// Liquid symbols win. The full list is used only when the liquid list is null; an
@@ -190,12 +190,12 @@ internal class BellaVioMarketDataVendor:Vendor
 		{
 			List<MessageSymbolInfo> list=new List<MessageSymbolInfo>();
 			List<FuturesSymbol> list2=new List<FuturesSymbol>();
-			FuturesSymbol[] array=this.client.낒(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
+			FuturesSymbol[] array=this.client.GetFutures(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
 			if(array!=null)
 			{
 				list2.AddRange(array);
 			}
-			FutureSpreadSymbol[] array2=this.client.낿(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
+			FutureSpreadSymbol[] array2=this.client.GetSpreads(requestParameters.Root,requestParameters.ExchangeId,requestParameters.CancellationToken);
 			if(array2!=null)
 			{
 				list2.AddRange(array2);
@@ -222,11 +222,11 @@ internal class BellaVioMarketDataVendor:Vendor
 		public override IList<MessageOptionSerie> GetOptionSeries(GetOptionSeriesRequestParameters requestParameters)
 		{
 			List<MessageOptionSerie> list=new List<MessageOptionSerie>();
-			foreach(string group in this.client.낿(requestParameters.UnderlierId,requestParameters.CancellationToken))
+			foreach(string group in this.client.GetOptionGroups(requestParameters.UnderlierId,requestParameters.CancellationToken))
 			{
 				DateTime? val=null;
 				List<낭냒> list3=new List<낭냒>();
-				넌.넌냀[] array=this.client.낭(requestParameters.UnderlierId,group,requestParameters.CancellationToken);
+				넌.넌냀[] array=this.client.GetOptions(requestParameters.UnderlierId,group,requestParameters.CancellationToken);
 				if(array!=null)
 				{
 					foreach(넌.넌냀 option in array)
@@ -318,7 +318,7 @@ internal class BellaVioMarketDataVendor:Vendor
 		protected IList<MessageSymbol> 낿(IEnumerable<string> symbolIds,CancellationToken token)
 		{
 			List<MessageSymbol> list=new List<MessageSymbol>();
-			foreach(낭넃 symbol in this.client.낿(symbolIds,token))
+			foreach(낭넃 symbol in this.client.GetDefinitions(symbolIds,token))
 			{
 				if(!this.날낰.ContainsKey(symbol.SymbolId))
 				{
@@ -363,7 +363,7 @@ internal class BellaVioMarketDataVendor:Vendor
 					return this.LoadBarHistory(delegate(long limit)
 					{
 						string error;
-						return new ValueTuple<IndicatorData[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTickBars.TicksCount,limit,requestParameters.CancellationToken,out error),error);
+						return new ValueTuple<IndicatorData[],string>(this.client.LoadTickBars(requestParameters.SymbolId,historyAggregationTickBars.TicksCount,limit,requestParameters.CancellationToken,out error),error);
 					},requestParameters);
 				}
 				HistoryAggregationTime historyAggregationTime;
@@ -372,7 +372,7 @@ internal class BellaVioMarketDataVendor:Vendor
 					return this.LoadBarHistory(delegate(long limit)
 					{
 						string error;
-						return new ValueTuple<IndicatorData[],string>(this.client.낿(requestParameters.SymbolId,historyAggregationTime.Period.PeriodMultiplier,global::낒.ConversionExtensions.ToHistoryPeriod(historyAggregationTime.Period.BasePeriod),limit,requestParameters.CancellationToken,out error),error);
+						return new ValueTuple<IndicatorData[],string>(this.client.LoadTimeBars(requestParameters.SymbolId,historyAggregationTime.Period.PeriodMultiplier,global::낒.ConversionExtensions.ToHistoryPeriod(historyAggregationTime.Period.BasePeriod),limit,requestParameters.CancellationToken,out error),error);
 					},requestParameters);
 				}
 				return new List<IHistoryItem>();
@@ -388,7 +388,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				string error;
 				// An error string stops paging. The ticks gathered so far are still returned, and
 				// the error is sent to the platform as a refused deal ticket.
-				TradeRecord[] array=this.client.낿(requestParameters.SymbolId,fromTime,toTime,5000,token,out error);
+				TradeRecord[] array=this.client.LoadTrades(requestParameters.SymbolId,fromTime,toTime,5000,token,out error);
 				if(token.IsCancellationRequested)
 				{
 					break;
@@ -612,13 +612,13 @@ internal class BellaVioMarketDataVendor:Vendor
 			switch(parameters.SubscribeType)
 			{
 			case SubscribeQuoteType.Quote:
-				this.client.낭(parameters.SymbolId,parameters.CancellationToken);
+				this.client.SubscribeQuotes(parameters.SymbolId,parameters.CancellationToken);
 				break;
 			case SubscribeQuoteType.Last:
-				this.client.넌(parameters.SymbolId,parameters.CancellationToken);
+				this.client.SubscribeTrades(parameters.SymbolId,parameters.CancellationToken);
 				break;
 			case SubscribeQuoteType.Level2:
-				this.client.낒(parameters.SymbolId,parameters.CancellationToken);
+				this.client.SubscribeDepth(parameters.SymbolId,parameters.CancellationToken);
 				break;
 			}
 		}
@@ -627,13 +627,13 @@ internal class BellaVioMarketDataVendor:Vendor
 			switch(parameters.SubscribeType)
 			{
 			case SubscribeQuoteType.Quote:
-				this.client.냎(parameters.SymbolId,parameters.CancellationToken);
+				this.client.UnsubscribeQuotes(parameters.SymbolId,parameters.CancellationToken);
 				break;
 			case SubscribeQuoteType.Last:
-				this.client.낰(parameters.SymbolId,parameters.CancellationToken);
+				this.client.UnsubscribeTrades(parameters.SymbolId,parameters.CancellationToken);
 				break;
 			case SubscribeQuoteType.Level2:
-				this.client.냶(parameters.SymbolId,parameters.CancellationToken);
+				this.client.UnsubscribeDepth(parameters.SymbolId,parameters.CancellationToken);
 				break;
 			}
 		}

@@ -38,9 +38,9 @@ namespace 낭 {
     /// later subscriptions are not sent. The order id source is started last, after the base call
     /// and all four subscriptions.
     /// </summary>
-    public override bool 낿(CancellationToken cancellationToken, out string error) {
+    public override bool Connect(CancellationToken cancellationToken, out string error) {
       return
-        base.낿(cancellationToken, out error) &&
+        base.Connect(cancellationToken, out error) &&
         SubscribeAccountBalance(cancellationToken, out error) &&
         SubscribeStrategyEvents(cancellationToken, out error) &&
         SubscribeFills(cancellationToken, out error) &&
@@ -54,7 +54,7 @@ namespace 낭 {
       request.Type = a.v.낒낥();
 
       ResponseSet<AccountBalances> result =
-        this.낿<AccountBalances>(request, cancellationToken);
+        this.Request<AccountBalances>(request, cancellationToken);
       error = result.FormattedError;
 
       return result.Messages.FirstOrDefault();
@@ -66,7 +66,7 @@ namespace 낭 {
       request.Account = 낺냋.UserName;
 
       ResponseSet<OrderHistoryResponse> result =
-        this.낿<OrderHistoryResponse>(request, cancellationToken);
+        this.Request<OrderHistoryResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       // A null from ResponseExtensions.Collect becomes an empty array, so callers never get null here.
@@ -95,7 +95,7 @@ namespace 낭 {
       request.Account = 낺냋.UserName;
 
       ResponseSet<OrderHistoryResponse> result =
-        this.낿<OrderHistoryResponse>(request, cancellationToken);
+        this.Request<OrderHistoryResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       return ResponseExtensions.Collect<OrderHistoryResponse, ValratecOrderUpdateModel>(result, p => p.OrderEvents)?.ToArray() ?? Array.Empty<ValratecOrderUpdateModel>();
@@ -111,7 +111,7 @@ namespace 낭 {
         };
 
       ResponseSet<StrategyParamsResponse> result =
-        this.낿<StrategyParamsResponse>(request, cancellationToken);
+        this.Request<StrategyParamsResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       // Unlike the other fetches, Messages is read directly rather than through ResponseExtensions.Collect; a null list
@@ -124,7 +124,7 @@ namespace 낭 {
       request.Account = 낺냋.UserName;
 
       ResponseSet<PositionSetUpdatesResponse> result =
-        this.낿<PositionSetUpdatesResponse>(request, cancellationToken);
+        this.Request<PositionSetUpdatesResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       return
@@ -143,7 +143,7 @@ namespace 낭 {
       request.Account = account;
 
       ResponseSet<UrlResponse> result =
-        this.낿<UrlResponse>(request, cancellationToken);
+        this.Request<UrlResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       // Null-conditional access, so a missing result, message list or first message gives null and
@@ -155,7 +155,7 @@ namespace 낭 {
       BasicRequest request = new ();
 
       ResponseSet<StrategyIdRangeResponse> result =
-        this.낿<StrategyIdRangeResponse>(request, cancellationToken);
+        this.Request<StrategyIdRangeResponse>(request, cancellationToken);
       error = result.FormattedError;
 
       return result.Messages.FirstOrDefault();
@@ -200,7 +200,7 @@ namespace 낭 {
       // Submissions register an order handler for their request id, while subscriptions register a
       // subscription handler.
       ResponseSet<StrategyIdResponse> response =
-        this.낿<StrategyIdResponse>(
+        this.Request<StrategyIdResponse>(
           request,
           cancellationToken,
           CreateOrderHandler
@@ -246,7 +246,7 @@ namespace 낭 {
 
       request.StrategyId = strategyId;
       ResponseSet<ResponseMessage> result =
-        this.낿<ResponseMessage>(request, cancellationToken);
+        this.Request<ResponseMessage>(request, cancellationToken);
       error = result.FormattedError;
       
       return result;
@@ -271,7 +271,7 @@ namespace 낭 {
         };
 
       ResponseSet<StrategyIdResponse> response =
-        this.낿<StrategyIdResponse>(
+        this.Request<StrategyIdResponse>(
           request,
           cancellationToken,
           CreateOrderHandler
@@ -297,7 +297,7 @@ namespace 낭 {
       };
 
       ResponseSet<ResponseMessage> result =
-        this.낿<ResponseMessage>(request, cancellationToken);
+        this.Request<ResponseMessage>(request, cancellationToken);
       error = result.FormattedError;
 
       return result.IsSuccess;
@@ -309,7 +309,7 @@ namespace 낭 {
       };
 
       ResponseSet<ResponseMessage> result =
-        this.낿<ResponseMessage>(
+        this.Request<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -331,7 +331,7 @@ namespace 낭 {
       };
 
       var result =
-        this.낿<ResponseMessage>(
+        this.Request<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -349,7 +349,7 @@ namespace 낭 {
       };
 
       ResponseSet<ResponseMessage> result =
-        this.낿<ResponseMessage>(
+        this.Request<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -369,7 +369,7 @@ namespace 낭 {
       };
 
       ResponseSet<ResponseMessage> result =
-        this.낿<ResponseMessage>(
+        this.Request<ResponseMessage>(
           request,
           cancellationToken,
           CreateSubscriptionHandler
@@ -384,7 +384,7 @@ namespace 낭 {
     /// Pushed messages are sent by type to one event each; any other type goes to the base handler.
     /// A message that deserializes to null is dropped without raising an event.
     /// </summary>
-    protected override void 낿(JContainer message, string messageType) {
+    protected override void OnMessage(JContainer message, string messageType) {
       if (messageType == a.v.낒낝()) {
         var balanceUpdate = message.ToObject<BalancesResponse>();
         if (balanceUpdate?.Balances == null)
@@ -413,7 +413,7 @@ namespace 낭 {
 
         PositionSetUpdated?.Invoke(setUpdate);
       } else {
-        base.낿(message, messageType);
+        base.OnMessage(message, messageType);
       }
     }
 
