@@ -41,7 +41,7 @@ namespace 낭
             CancellationToken token = connectRequestParameters.CancellationToken;
             낭냴 accountInfo;
             string error;
-            accountInfo = this.client.낒(token, out error);
+            accountInfo = this.client.GetBalances(token, out error);
             if (token.IsCancellationRequested)
             {
                 return ConnectionResult.CreateCancelled(a.v.냦());
@@ -63,7 +63,7 @@ namespace 낭
             {
                 this.balances[balance.Currency] = balance;
             }
-            strategies = this.client.냎(token, out error);
+            strategies = this.client.GetActiveStrategies(token, out error);
             if (token.IsCancellationRequested)
             {
                 return ConnectionResult.CreateCancelled(a.v.냦());
@@ -83,7 +83,7 @@ namespace 낭
                     }
                 }
             }
-            positionSets = this.client.낰(token, out error);
+            positionSets = this.client.GetPositionSets(token, out error);
             if (token.IsCancellationRequested)
             {
                 return ConnectionResult.CreateCancelled(a.v.냦());
@@ -104,7 +104,7 @@ namespace 낭
                     }
                 }
             }
-            orderEvents = this.client.넌(token, out error);
+            orderEvents = this.client.GetFilledOrders(token, out error);
             if (token.IsCancellationRequested)
             {
                 return ConnectionResult.CreateCancelled(a.v.냦());
@@ -165,7 +165,7 @@ namespace 낭
                 string linkError;
                 // The link is fetched for each account on every call. A non-empty result is cached
                 // for later balance updates.
-                link = this.client.낿(balance.AccountId, token, out linkError);
+                link = this.client.GetAccountUrl(balance.AccountId, token, out linkError);
                 if (!string.IsNullOrEmpty(link))
                 {
                     this.accountLinks[balance.AccountId] = link;
@@ -398,7 +398,7 @@ namespace 낭
                                 Symbol = parameters.SymbolId
                             };
                             string cancelError;
-                            if (!this.client.낿(cancelRequest, parameters.CancellationToken, out cancelError))
+                            if (!this.client.CancelOrder(cancelRequest, parameters.CancellationToken, out cancelError))
                             {
                                 result = TradingOperationResult.CreateError(parameters.RequestId, cancelError);
                                 placeRequest = false;
@@ -439,7 +439,7 @@ namespace 낭
                 {
                     ResponseSet<StrategyIdResponse> placeResult;
                     string placeError;
-                    placeResult = this.client.낿(request, parameters.CancellationToken, out placeError);
+                    placeResult = this.client.PlaceOrder(request, parameters.CancellationToken, out placeError);
                     // The returned strategy id is stored as the position's stop-loss or
                     // take-profit, so later calls can see which legs already exist.
                     if (brackets != null)
@@ -511,7 +511,7 @@ namespace 낭
             }
             else if (requests.Count > 0)
             {
-                return this.client.낿(requests, token, out error);
+                return this.client.PlaceOrders(requests, token, out error);
             }
             return null;
         }
@@ -579,7 +579,7 @@ namespace 낭
                 {
                     string error;
                     // Value throws if the stored order has no strategy id.
-                    var modifyResult = this.client.낿(request, order.StrategyId.Value, parameters.CancellationToken, out error);
+                    var modifyResult = this.client.ModifyOrder(request, order.StrategyId.Value, parameters.CancellationToken, out error);
                     if (modifyResult.IsSuccess)
                     {
                         result = TradingOperationResult.CreateSuccess(parameters.RequestId, null);
@@ -601,7 +601,7 @@ namespace 낭
                 Symbol = parameters.Order.Symbol.Id
             };
             string error;
-            if (this.client.낿(cancelRequest, parameters.CancellationToken, out error))
+            if (this.client.CancelOrder(cancelRequest, parameters.CancellationToken, out error))
             {
                 result = TradingOperationResult.CreateSuccess(parameters.RequestId, parameters.OrderId);
             }
@@ -757,9 +757,9 @@ namespace 낭
             CancellationToken token = parameters.CancellationToken;
             PositionSet[] positionSets;
             string error;
-            positionSets = this.client.낰(token, out error);
+            positionSets = this.client.GetPositionSets(token, out error);
             this.LoadPositionHistory(token, string.IsNullOrEmpty(error) ? positionSets : null, null);
-            ValratecOrderUpdateModel[] orderEvents = this.client.넌(token, out error);
+            ValratecOrderUpdateModel[] orderEvents = this.client.GetFilledOrders(token, out error);
             if (token.IsCancellationRequested)
             {
                 return trades;
@@ -801,7 +801,7 @@ namespace 낭
             List<MessageOrderHistory> orders = new List<MessageOrderHistory>();
             ValratecOrderUpdateModel[] orderEvents;
             string error;
-            orderEvents = this.client.냶(parameters.CancellationToken, out error);
+            orderEvents = this.client.GetOrderHistory(parameters.CancellationToken, out error);
             if (parameters.CancellationToken.IsCancellationRequested)
             {
                 return orders;

@@ -48,7 +48,7 @@ namespace 낭 {
         _orderIdSource.TryInitialize(cancellationToken, out error);
     }
 
-    internal 낭냴 낒(CancellationToken cancellationToken, out string error) {
+    internal 낭냴 GetBalances(CancellationToken cancellationToken, out string error) {
       AccountTypeRequest request = new ();
       request.Account = 낺냋.UserName;
       request.Type = a.v.낒낥();
@@ -79,17 +79,17 @@ namespace 낭 {
     }
 
     /// <summary>
-    /// Filters the orders from 냶 down to Filled and PartiallyFilled; a missing status counts as the
+    /// Filters the orders from GetOrderHistory down to Filled and PartiallyFilled; a missing status counts as the
     /// enum default and is kept only if that default is one of these two.
     /// </summary>
-    internal ValratecOrderUpdateModel[] 넌(CancellationToken cancellationToken, out string error) {
+    internal ValratecOrderUpdateModel[] GetFilledOrders(CancellationToken cancellationToken, out string error) {
       return
-        냶(cancellationToken, out error)
+        GetOrderHistory(cancellationToken, out error)
           .Where(order => order.OrderStatus.GetValueOrDefault() == ValratecOrderStatus.Filled || order.OrderStatus.GetValueOrDefault() == ValratecOrderStatus.PartiallyFilled)
           .ToArray();
     }
 
-    internal ValratecOrderUpdateModel[] 냶(CancellationToken cancellationToken, out string error) {
+    internal ValratecOrderUpdateModel[] GetOrderHistory(CancellationToken cancellationToken, out string error) {
       OrderRecordSearchRequest request = new ();
       request.OrderRecordSearch = a.v.낒냥();
       request.Account = 낺냋.UserName;
@@ -101,7 +101,7 @@ namespace 낭 {
       return ResponseExtensions.Collect<OrderHistoryResponse, ValratecOrderUpdateModel>(result, p => p.OrderEvents)?.ToArray() ?? Array.Empty<ValratecOrderUpdateModel>();
     }
 
-    internal IList<StrategyParamsResponse> 냎(CancellationToken cancellationToken, out string error) {
+    internal IList<StrategyParamsResponse> GetActiveStrategies(CancellationToken cancellationToken, out string error) {
       StrategySelectorRequest request = new ();
       request.StrategySelector =
         new StrategySelector {
@@ -119,7 +119,7 @@ namespace 낭 {
       return result.Messages?.ToArray() ?? Array.Empty<StrategyParamsResponse>();
     }
 
-    internal PositionSet[] 낰(CancellationToken cancellationToken, out string error) {
+    internal PositionSet[] GetPositionSets(CancellationToken cancellationToken, out string error) {
       AccountStateRequest request = new ();
       request.Account = 낺냋.UserName;
 
@@ -135,7 +135,7 @@ namespace 낭 {
         Array.Empty<PositionSet>();
     }
 
-    internal string 낿(
+    internal string GetAccountUrl(
       string account,
       CancellationToken cancellationToken,
       out string error) {
@@ -161,7 +161,7 @@ namespace 낭 {
       return result.Messages.FirstOrDefault();
     }
 
-    internal ResponseSet<StrategyIdResponse> 낿(
+    internal ResponseSet<StrategyIdResponse> PlaceOrder(
       낭냝 order,
       CancellationToken cancellationToken,
       out string error
@@ -214,7 +214,7 @@ namespace 낭 {
     /// Replace path: no SoeId is taken, and the request is tied to an existing strategy by
     /// strategyId.
     /// </summary>
-    internal ResponseSet<ResponseMessage> 낿(
+    internal ResponseSet<ResponseMessage> ModifyOrder(
       낭냝 order,
       long strategyId,
       CancellationToken cancellationToken,
@@ -255,7 +255,7 @@ namespace 낭 {
     /// <summary>
     /// Grouped submit: the whole list goes out as one request under a single SoeId.
     /// </summary>
-    internal ResponseSet<StrategyIdResponse> 낿(
+    internal ResponseSet<StrategyIdResponse> PlaceOrders(
       List<낭냝> orders,
       CancellationToken cancellationToken,
       out string error
@@ -285,7 +285,7 @@ namespace 낭 {
     /// A cancel is sent as an order request of type CancelRequest that names the existing order
     /// through OrderCancelReplaceId; the result is only success or failure.
     /// </summary>
-    internal bool 낿(
+    internal bool CancelOrder(
       OrderSymbol cancelRequest,
       CancellationToken cancellationToken,
       out string error) {
