@@ -58,9 +58,6 @@ namespace 낭
 
         internal ConnectionSettings ClientSettings => settings;
 
-        /// <summary>The settings under the name the order-service client ValratecOrderServiceClient reads them.</summary>
-        internal ConnectionSettings 낺냋 => settings;
-
         internal bool IsConnected => client != null && client.IsConnected;
 
         public TimeSpan RoundTripTime { get; internal set; }

@@ -12,7 +12,7 @@ namespace 낭 {
   using Newtonsoft.Json.Linq;
 
   /// <summary>
-  /// Order-service session for the account named by 낺냋.UserName: turns pushed balance, fill,
+  /// Order-service session for the account named by ClientSettings.UserName: turns pushed balance, fill,
   /// position and strategy messages into events and wraps the fetch, submit, replace and cancel
   /// requests.
   /// </summary>
@@ -50,7 +50,7 @@ namespace 낭 {
 
     internal 낭냴 GetBalances(CancellationToken cancellationToken, out string error) {
       AccountTypeRequest request = new ();
-      request.Account = 낺냋.UserName;
+      request.Account = ClientSettings.UserName;
       request.Type = a.v.낒낥();
 
       ResponseSet<AccountBalances> result =
@@ -63,7 +63,7 @@ namespace 낭 {
     internal ValratecOrderUpdateModel[] 낭(CancellationToken cancellationToken, out string error) {
       OrderRecordSearchRequest request = new ();
       request.OrderRecordSearch = a.v.낒낼();
-      request.Account = 낺냋.UserName;
+      request.Account = ClientSettings.UserName;
 
       ResponseSet<OrderHistoryResponse> result =
         this.Request<OrderHistoryResponse>(request, cancellationToken);
@@ -92,7 +92,7 @@ namespace 낭 {
     internal ValratecOrderUpdateModel[] GetOrderHistory(CancellationToken cancellationToken, out string error) {
       OrderRecordSearchRequest request = new ();
       request.OrderRecordSearch = a.v.낒냥();
-      request.Account = 낺냋.UserName;
+      request.Account = ClientSettings.UserName;
 
       ResponseSet<OrderHistoryResponse> result =
         this.Request<OrderHistoryResponse>(request, cancellationToken);
@@ -105,7 +105,7 @@ namespace 낭 {
       StrategySelectorRequest request = new ();
       request.StrategySelector =
         new StrategySelector {
-          TraderId = 낺냋.UserName,
+          TraderId = ClientSettings.UserName,
           WantsActive = true,
           WantsStopped = false
         };
@@ -121,7 +121,7 @@ namespace 낭 {
 
     internal PositionSet[] GetPositionSets(CancellationToken cancellationToken, out string error) {
       AccountStateRequest request = new ();
-      request.Account = 낺냋.UserName;
+      request.Account = ClientSettings.UserName;
 
       ResponseSet<PositionSetUpdatesResponse> result =
         this.Request<PositionSetUpdatesResponse>(request, cancellationToken);
@@ -305,7 +305,7 @@ namespace 낭 {
 
     private bool SubscribeAccountBalance(CancellationToken cancellationToken, out string error) {
       AccountBalanceSubscription request = new (true) {
-        Account = 낺냋.UserName
+        Account = ClientSettings.UserName
       };
 
       ResponseSet<ResponseMessage> result =
@@ -325,7 +325,7 @@ namespace 낭 {
       FillsSubscription request = new (true) {
         Account =
           new [] {
-            낺냋.UserName
+            ClientSettings.UserName
           },
         SendPrior = false
       };
@@ -343,7 +343,7 @@ namespace 낭 {
 
     private bool SubscribeStrategyEvents(CancellationToken cancellationToken, out string error) {
       넌.StrategyEventsSubscription request = new (true) {
-        Username = 낺냋.UserName,
+        Username = ClientSettings.UserName,
         SendPrior = false,
         WantsStopped = false
       };
@@ -363,7 +363,7 @@ namespace 낭 {
       PositionsSubscription request = new (true) {
         Account =
           new [] {
-            낺냋.UserName
+            ClientSettings.UserName
           },
         SendPrior = false
       };
