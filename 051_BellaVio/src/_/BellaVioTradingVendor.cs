@@ -1171,25 +1171,25 @@ namespace 낭
             string orderTypeId = ac.OrderTypeId;
             if (orderTypeId == a.v.냟())
             {
-                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
+                request = 낭냝.CreateMarketOrder(ac.SymbolId, ac.Account.Id, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.넑())
             {
-                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Price, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
+                request = 낭냝.CreateLimitOrder(ac.SymbolId, ac.Account.Id, ac.Price, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.낵())
             {
-                request = 낭냝.낒(ac.SymbolId, ac.Account.Id, ac.TriggerPrice, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
+                request = 낭냝.CreateStopOrder(ac.SymbolId, ac.Account.Id, ac.TriggerPrice, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.났())
             {
-                request = 낭냝.낿(ac.SymbolId, ac.Account.Id, ac.Price, ac.TriggerPrice, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
+                request = 낭냝.CreateStopLimitOrder(ac.SymbolId, ac.Account.Id, ac.Price, ac.TriggerPrice, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else if (orderTypeId == a.v.낕())
             {
                 // The trailing offset arrives in ticks and is sent as a price distance. For
                 // example, 4 ticks at 0.25 become 1.0.
-                request = 낭냝.낭(ac.SymbolId, ac.Account.Id, ac.TrailOffset * ac.Symbol.TickSize, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
+                request = 낭냝.CreateTrailingStopOrder(ac.SymbolId, ac.Account.Id, ac.TrailOffset * ac.Symbol.TickSize, ac.Quantity, ConversionExtensions.ToOrderSide(ac.Side), ConversionExtensions.ToOrderDuration(ac.TimeInForce));
             }
             else
             {

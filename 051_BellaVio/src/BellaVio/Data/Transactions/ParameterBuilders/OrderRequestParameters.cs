@@ -7,7 +7,7 @@ namespace BellaVio.Data.Transactions.ParameterBuilders;
 /// Mutable request data. The leg lists start empty, so OrderTypeKind can read them without null
 /// checks unless a caller later sets them to null.
 /// </summary>
-internal partial class OrderRequestParameters
+internal class OrderRequestParameters
 {
     private string symbolId;
 
