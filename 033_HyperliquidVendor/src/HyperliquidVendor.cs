@@ -130,8 +130,8 @@ namespace HyperliquidVendor
 						{
 							return ConnectionResult.CreateFail(loc._(a.m.낟(), null, a.m.냕()), null);
 						}
-						냯.HyperliquidTradingClient o = new 냯.HyperliquidTradingClient(낣.HyperliquidConverter.CreateSettings(text2, text3, isMainnet));
-						currentVendor = new 냯.HyperliquidTradingVendor(o);
+						Trading.HyperliquidTradingClient o = new Trading.HyperliquidTradingClient(낣.HyperliquidConverter.CreateSettings(text2, text3, isMainnet));
+						currentVendor = new Trading.HyperliquidTradingVendor(o);
 					}
 				}
 				else

@@ -59,8 +59,8 @@ public sealed class BehindGuardHyperliquidVendor : Vendor
         var ws = settings.GetValue<string>(new[] { WS_URL });
         if (settings.GetValue<string>(new[] { CONNECTION }) == TRADING)
         {
-            var client = new 냯.HyperliquidTradingClient(new 낣.HyperliquidVendorSettings(settings.GetValue<string>(new[] { USER }), settings.GetValue<string>(new[] { SECRET }), rest, ws, true));
-            vendor = new 냯.HyperliquidTradingVendor(client);
+            var client = new Trading.HyperliquidTradingClient(new 낣.HyperliquidVendorSettings(settings.GetValue<string>(new[] { USER }), settings.GetValue<string>(new[] { SECRET }), rest, ws, true));
+            vendor = new Trading.HyperliquidTradingVendor(client);
         }
         else
             vendor = new 낣.HyperliquidInfoVendor(new 낣.HyperliquidInfoClient(new 낣.HyperliquidVendorSettings(rest, ws, true)));

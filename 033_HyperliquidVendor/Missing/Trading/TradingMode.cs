@@ -12,7 +12,7 @@ using Newtonsoft.Json.Linq;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
-namespace 냯
+namespace HyperliquidVendor.Trading
 {
 	/// <summary>
 	/// Trading-mode client: the info-mode client plus the wallet's account (clearinghouseState), spot balances
@@ -69,7 +69,7 @@ namespace 냯
 					{
 						var order = orders.GetOrAdd(update.OrderInfo.Id, _ => new HyperliquidOpenOrder(update));
 						order.Update(update);
-						if (order.Status != HyperliquidVendor.Reserved.OrderStatuses.Open)
+						if (order.Status != Reserved.OrderStatuses.Open)
 							orders.TryRemove(order.Oid, out _);
 						OrderUpdated?.Invoke(order);
 					}
@@ -178,7 +178,7 @@ namespace 냯
 		public HyperliquidTradingVendor(HyperliquidTradingClient client) : base(client)
 		{
 			this.client = client;
-			client.OrderUpdated += order => PushMessage(order.Status == HyperliquidVendor.Reserved.OrderStatuses.Open ? ToMessage(order) : new MessageCloseOrder { OrderId = order.Oid.ToString() });
+			client.OrderUpdated += order => PushMessage(order.Status == Reserved.OrderStatuses.Open ? ToMessage(order) : new MessageCloseOrder { OrderId = order.Oid.ToString() });
 			client.Filled += fill => PushMessage(ToTrade(fill));
 			client.AccountChanged += OnAccountChanged;
 		}
@@ -285,7 +285,7 @@ namespace 냯
 
 		/// <summary>Limit orders (GTC or IOC), with the Reduce Only checkbox.</summary>
 		public override IList<OrderType> GetAllowedOrderTypes(CancellationToken token)
-			=> new List<OrderType> { new HyperliquidVendor.Orders.PerpLimitOrder(TimeInForce.GTC, TimeInForce.IOC) };
+			=> new List<OrderType> { new Orders.PerpLimitOrder(TimeInForce.GTC, TimeInForce.IOC) };
 
 		public override IList<MessageOpenOrder> GetPendingOrders(CancellationToken token)
 			=> client.GetOpenOrders(token, out _).Select(ToMessage).ToList();
@@ -319,7 +319,7 @@ namespace 냯
 				return TradingOperationResult.CreateError(parameters.RequestId, "A limit price is required");
 
 			var tif = parameters.TimeInForce == TimeInForce.IOC ? "Ioc" : "Gtc";
-			parameters.AdditionalParameters.TryGetValue(HyperliquidVendor.API.WS.HyperliquidOrderExtensions.ReduceOnlyLabel, out bool reduceOnly);
+			parameters.AdditionalParameters.TryGetValue(API.WS.HyperliquidOrderExtensions.ReduceOnlyLabel, out bool reduceOnly);
 			var reply = client.PlaceOrder(symbol.Index, parameters.Side == Side.Buy, parameters.Price, parameters.Quantity, tif, reduceOnly, out var error);
 			if (reply == null || !reply.IsSuccess)
 				return TradingOperationResult.CreateError(parameters.RequestId, reply?.Message ?? error ?? "No order status in the answer");
