@@ -50,21 +50,6 @@ namespace 낭
     /// <summary>A strategy holding sub-orders (the part's IOrderGroup).</summary>
     internal interface 낭낷 : BellaVio.Contracts.IOrderGroup { }
 
-    /// <summary>
-    /// The order-entry request the submissions derive from (the part's OrderEntryUpdateRequest); its parameter
-    /// builder is named 낿 by the Hangul-named requests.
-    /// </summary>
-    internal class 낭냢 : OrderEntryUpdateRequest
-    {
-        public 낭냢() { }
-
-        public 낭냢(낭냝 order) : base(order) { }
-
-        protected override IDictionary<string, string> BuildParameters(낭냝 order) => 낿(order);
-
-        protected virtual IDictionary<string, string> 낿(낭냝 order) => base.BuildParameters(order);
-    }
-
     /// <summary>Subscription to the account's balance updates.</summary>
     internal class AccountBalanceSubscription : OutgoingMessage
     {

@@ -5,7 +5,7 @@ using a;
 
 namespace 넌;
 
-internal class BracketOrderPlaceRequest : 낭냢
+internal class BracketOrderPlaceRequest : OrderEntryUpdateRequest
 {
 	public BracketOrderPlaceRequest(낭냝 order)
 		: base(order)
@@ -15,9 +15,9 @@ internal class BracketOrderPlaceRequest : 낭냢
 	/// <summary>
 	/// Starts from the base entries; any field set here replaces a base entry under the same key.
 	/// </summary>
-	protected override IDictionary<string, string> 낿(낭냝 order)
+	protected override IDictionary<string, string> BuildParameters(낭냝 order)
 	{
-		IDictionary<string, string> dictionary = base.낿(order);
+		IDictionary<string, string> dictionary = base.BuildParameters(order);
 		if (order.OrderTypeKind.HasValue)
 		{
 			dictionary[v.낒냅()] = v.낭냭() + EnumExtensions.GetEnumMember(order.OrderTypeKind) + v.낭너();

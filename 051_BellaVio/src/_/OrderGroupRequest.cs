@@ -6,7 +6,7 @@ using 낭;
 
 namespace 넌;
 
-internal class OrderGroupRequest : 낭냢
+internal class OrderGroupRequest : OrderEntryUpdateRequest
 {
 	public OrderGroupRequest(List<낭냝> orders)
 	{

@@ -5,16 +5,16 @@ using a;
 
 namespace 넌;
 
-internal class OrderPlaceRequest : 낭냢
+internal class OrderPlaceRequest : OrderEntryUpdateRequest
 {
 	public OrderPlaceRequest(낭냝 order)
 		: base(order)
 	{
 	}
 
-	protected override IDictionary<string, string> 낿(낭냝 order)
+	protected override IDictionary<string, string> BuildParameters(낭냝 order)
 	{
-		IDictionary<string, string> dictionary = base.낿(order);
+		IDictionary<string, string> dictionary = base.BuildParameters(order);
 		// The kind is written only when the base produced at least one entry; an order without
 		// OrderTypeKind keeps whatever the base set.
 		if (dictionary.Count > 0 && order.OrderTypeKind.HasValue)

@@ -12,9 +12,9 @@ internal class TrailingOrderPlaceRequest : OrderPlaceRequest
 	{
 	}
 
-	protected override IDictionary<string, string> 낿(낭냝 order)
+	protected override IDictionary<string, string> BuildParameters(낭냝 order)
 	{
-		IDictionary<string, string> dictionary = base.낿(order);
+		IDictionary<string, string> dictionary = base.BuildParameters(order);
 		// Unlike the base, this writes the kind even when the base dictionary was empty.
 		if (order.OrderTypeKind.HasValue)
 		{

@@ -174,7 +174,7 @@ namespace 낭 {
 
       // Only four order kinds can be submitted here. Any other kind gives null, and the kind's
       // name is appended to the error text.
-      낭냢 request =
+      OrderEntryUpdateRequest request =
         order.OrderTypeKind switch {
           낭넄.날냦 =>
             new 넌.넌낤(order),
