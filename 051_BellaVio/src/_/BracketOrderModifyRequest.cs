@@ -14,9 +14,9 @@ internal class BracketOrderModifyRequest : StrategyChangeRequest
 	{
 	}
 
-	protected override IList<ParamUpdate> 낒(낭냝 order)
+	protected override IList<ParamUpdate> BuildParamUpdates(낭냝 order)
 	{
-		IList<ParamUpdate> list = base.낒(order);
+		IList<ParamUpdate> list = base.BuildParamUpdates(order);
 		// With a sub-order index, the order's own fields are sent as one leg at that index, and
 		// the parent-level fields and the stop-loss and take-profit lists are not sent.
 		if (order.SubOrderIndex.HasValue)

@@ -16,9 +16,9 @@ internal class OrderModifyRequest : StrategyChangeRequest
 	/// Each change is a two-part id plus value, appended after the base parameters. Only fields
 	/// with a value are added, so unset fields are not sent.
 	/// </summary>
-	protected override IList<ParamUpdate> 낒(낭냝 order)
+	protected override IList<ParamUpdate> BuildParamUpdates(낭냝 order)
 	{
-		IList<ParamUpdate> parameters = base.낒(order);
+		IList<ParamUpdate> parameters = base.BuildParamUpdates(order);
 		double? price = order.Price;
 		if (price.HasValue)
 		{

@@ -18,12 +18,10 @@ namespace 낭
         public StrategyChangeRequest(낭냝 order)
         {
             Message = a.v.낭냣();
-            var list = 낒(order);
+            var list = BuildParamUpdates(order);
             // Turned into an array at once, so later changes to the list do not reach the request.
             ParamUpdates = list.ToArray();
         }
-
-        protected virtual IList<ParamUpdate> 낒(낭냝 order) => BuildParamUpdates(order);
 
         protected virtual IList<ParamUpdate> BuildParamUpdates(낭냝 order)
         {

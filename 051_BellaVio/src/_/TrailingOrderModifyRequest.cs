@@ -14,9 +14,9 @@ internal class TrailingOrderModifyRequest : OrderModifyRequest
 	/// <summary>
 	/// Adds the trail offset after all parameters from the plain modify request.
 	/// </summary>
-	protected override IList<ParamUpdate> 낒(낭냝 order)
+	protected override IList<ParamUpdate> BuildParamUpdates(낭냝 order)
 	{
-		IList<ParamUpdate> list = base.낒(order);
+		IList<ParamUpdate> list = base.BuildParamUpdates(order);
 		if (order.TrailOffset.HasValue)
 		{
 			list.Add(new ParamUpdate
