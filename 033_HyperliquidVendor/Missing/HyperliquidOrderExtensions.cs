@@ -4,8 +4,8 @@ using TradingPlatform.BusinessLayer;
 namespace HyperliquidVendor.API.WS
 {
     /// <summary>
-    /// The order types' "Reduce Only" checkbox (Orders/Source.cs); HyperliquidTradingVendor reads it back when placing. A copy of the class in
-    /// the left-out Source_v2.cs, which can't come in: its public socket client stands on about twenty absent types
+    /// The order types' "Reduce Only" checkbox (Orders/PerpOrderTypes.cs); HyperliquidTradingVendor reads it back when placing. A copy of the class in
+    /// the left-out HyperliquidPublicSocketClient.cs, which can't come in: its public socket client stands on about twenty absent types
     /// (HyperliquidRestResponse&lt;T&gt;, HyperliquidExchangeInfo, SymbolSubscriptionsInfo, HyperliquidRequestWeightLimiter,
     /// HyperliquidPerpSymbolProvider, the trade, book, candle and history models, nine request/response types, a
     /// Constants class; namespaces Misc, Misc.Utils, BusinessEntities) and about forty of their members.

@@ -166,7 +166,7 @@ public sealed class HyperliquidVendorTests
     [Fact]
     public void TradingMode_OffersTheLimitOrderType_ItsReduceOnlyBoxReachesTheExchange()
     {
-        // Job: the Trading connection's order type (Orders/Source.cs PerpLimitOrder) with its Reduce Only checkbox.
+        // Job: the Trading connection's order type (Orders/PerpOrderTypes.cs PerpLimitOrder) with its Reduce Only checkbox.
         var connection = ConnectTrading();
         try
         {
