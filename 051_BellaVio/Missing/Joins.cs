@@ -55,8 +55,8 @@ namespace 낒
     /// The exchanges and their futures groups that GetSymbols lists. The table's data is not in the repository; it
     /// starts empty and is filled by whoever runs the vendor.
     /// </summary>
-    internal static class 낒넍
+    internal static class ExchangeGroups
     {
-        internal static IDictionary<string, string[]> 냘낞 = new Dictionary<string, string[]>();
+        internal static IDictionary<string, string[]> FuturesGroups = new Dictionary<string, string[]>();
     }
 }

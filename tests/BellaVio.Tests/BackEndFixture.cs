@@ -43,7 +43,7 @@ public sealed class BackEndFixture : IDisposable
         // The client's bar labels are hidden strings: the server is told which marker names which field.
         foreach (var (field, label) in new[] { ("Volume", "{넆}"), ("Low", "{냨}"), ("Ticks", "{냺}"), ("High", "{낳}"), ("Close", "{냈}"), ("Open", "{낛}") })
             Server.IndicatorLabels[field] = label;
-        낒.낒넍.냘낞["CME"] = new[] { "ES" };
+        낒.ExchangeGroups.FuturesGroups["CME"] = new[] { "ES" };
         TradingSetup.Serve(Server, AccessKey);
 
         Core.Instance.Initialize();

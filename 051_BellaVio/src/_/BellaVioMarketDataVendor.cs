@@ -122,7 +122,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			{
 				// Futures are fetched for each exchange and group in the static table. Their
 				// exchange is set from the table key before the symbols are loaded.
-				foreach(KeyValuePair<string,string[]> kv in global::낒.낒넍.냘낞)
+				foreach(KeyValuePair<string,string[]> kv in global::낒.ExchangeGroups.FuturesGroups)
 				{
 					foreach(string group in kv.Value)
 					{
