@@ -23,11 +23,11 @@ namespace 낭
     /// <summary>An option's symbol info (the part's IOptionSymbolInfo).</summary>
     internal interface 낭냒 : global::BellaVio.Contracts.IOptionSymbolInfo, 낭낕 { }
 
-    /// <summary>A number as the order requests send it (invariant culture, shortest round-trip form), under the Hangul
-    /// name the requests call it by; the part's reply helpers it stands beside are BellaVio.Internal.ResponseExtensions.</summary>
-    internal static class 낭냮
+    /// <summary>A number as the order requests send it (invariant culture, shortest round-trip form); absent under any
+    /// plain name, written from the requests that call it.</summary>
+    internal static class RequestNumberFormat
     {
-        internal static string 낿(double value) => value.ToString("R", System.Globalization.CultureInfo.InvariantCulture);
+        internal static string Format(double value) => value.ToString("R", System.Globalization.CultureInfo.InvariantCulture);
     }
 }
 

@@ -46,7 +46,7 @@ internal class BracketOrderModifyRequest : StrategyChangeRequest
 						v.낒낱(),
 						v.낭낡()
 					},
-					Value = 낭냮.낿(order.Price.Value)
+					Value = RequestNumberFormat.Format(order.Price.Value)
 				});
 			}
 			if (order.TriggerPrice.HasValue)
@@ -58,7 +58,7 @@ internal class BracketOrderModifyRequest : StrategyChangeRequest
 						v.낒낱(),
 						v.낭낲()
 					},
-					Value = 낭냮.낿(order.TriggerPrice.Value)
+					Value = RequestNumberFormat.Format(order.TriggerPrice.Value)
 				});
 			}
 			if (order.Duration.HasValue)
@@ -94,7 +94,7 @@ internal class BracketOrderModifyRequest : StrategyChangeRequest
 						v.낒낱(),
 						v.낭낶()
 					},
-					Value = 낭냮.낿(order.Quantity.Value)
+					Value = RequestNumberFormat.Format(order.Quantity.Value)
 				});
 			}
 			// Legs are numbered from 1, stop-loss legs first, then take-profit legs, so
@@ -119,7 +119,7 @@ internal class BracketOrderModifyRequest : StrategyChangeRequest
 			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2] { $"{v.낭냍()}{index}{v.낭냝()}", v.낼() },
-				Value = 낭냮.낿(subOrder.PriceOffset.Value)
+				Value = RequestNumberFormat.Format(subOrder.PriceOffset.Value)
 			});
 		}
 		// Price and quantity are sent independently, so a leg with neither adds nothing but still
@@ -129,7 +129,7 @@ internal class BracketOrderModifyRequest : StrategyChangeRequest
 			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2] { $"{v.낭냍()}{index}{v.낭냝()}", v.낭낡() },
-				Value = 낭냮.낿(subOrder.Price.Value)
+				Value = RequestNumberFormat.Format(subOrder.Price.Value)
 			});
 		}
 		if (subOrder.Quantity.HasValue)
@@ -137,7 +137,7 @@ internal class BracketOrderModifyRequest : StrategyChangeRequest
 			parameters.Add(new ParamUpdate
 			{
 				ParamId = new string[2] { $"{v.낭냍()}{index}{v.낭냝()}", v.낭낶() },
-				Value = 낭냮.낿(subOrder.Quantity.Value)
+				Value = RequestNumberFormat.Format(subOrder.Quantity.Value)
 			});
 		}
 	}

@@ -32,15 +32,15 @@ internal class BracketOrderPlaceRequest : OrderEntryUpdateRequest
 		}
 		if (order.Price.HasValue)
 		{
-			dictionary[v.낭낫()] = 낭냮.낿(order.Price.Value);
+			dictionary[v.낭낫()] = RequestNumberFormat.Format(order.Price.Value);
 		}
 		if (order.TriggerPrice.HasValue)
 		{
-			dictionary[v.낭넊()] = 낭냮.낿(order.TriggerPrice.Value);
+			dictionary[v.낭넊()] = RequestNumberFormat.Format(order.TriggerPrice.Value);
 		}
 		if (order.Quantity.HasValue)
 		{
-			dictionary[v.낭냃()] = 낭냮.낿(order.Quantity.Value);
+			dictionary[v.낭냃()] = RequestNumberFormat.Format(order.Quantity.Value);
 		}
 		if (order.Duration.HasValue)
 		{
@@ -50,11 +50,11 @@ internal class BracketOrderPlaceRequest : OrderEntryUpdateRequest
 		// leg without an offset, leaves that key out, and later legs are never read.
 		if (order.StopLoss.Count > 0 && order.StopLoss[0].PriceOffset.HasValue)
 		{
-			dictionary[v.낭넇()] = 낭냮.낿(order.StopLoss[0].PriceOffset.Value);
+			dictionary[v.낭넇()] = RequestNumberFormat.Format(order.StopLoss[0].PriceOffset.Value);
 		}
 		if (order.TakeProfit.Count > 0 && order.TakeProfit[0].PriceOffset.HasValue)
 		{
-			dictionary[v.낭냾()] = 낭냮.낿(order.TakeProfit[0].PriceOffset.Value);
+			dictionary[v.낭냾()] = RequestNumberFormat.Format(order.TakeProfit[0].PriceOffset.Value);
 		}
 		return dictionary;
 	}

@@ -39,7 +39,7 @@ internal class OrderGroupRequest : OrderEntryUpdateRequest
 			dictionary2[$"{v.낭냁()}{num}"] = v.낭냭() + (item.TrailOffset.HasValue ? EnumExtensions.GetEnumMember(낭넄.날냉) : EnumExtensions.GetEnumMember(낭넄.날냦)) + v.낭너();
 			if (item.TrailOffset.HasValue)
 			{
-				dictionary2[$"{v.낭냁()}{num}{v.낭냱()}"] = v.낭냻() + 낭냮.낿(item.TrailOffset.Value);
+				dictionary2[$"{v.낭냁()}{num}{v.낭냱()}"] = v.낭냻() + RequestNumberFormat.Format(item.TrailOffset.Value);
 			}
 			if (item.Side.HasValue)
 			{
@@ -51,11 +51,11 @@ internal class OrderGroupRequest : OrderEntryUpdateRequest
 			}
 			if (item.Price.HasValue)
 			{
-				dictionary2[$"{v.낭냁()}{num}{v.낒냔()}"] = 낭냮.낿(item.Price.Value);
+				dictionary2[$"{v.낭냁()}{num}{v.낒냔()}"] = RequestNumberFormat.Format(item.Price.Value);
 			}
 			if (item.TriggerPrice.HasValue)
 			{
-				dictionary2[$"{v.낭냁()}{num}{v.낒넇()}"] = 낭냮.낿(item.TriggerPrice.Value);
+				dictionary2[$"{v.낭냁()}{num}{v.낒넇()}"] = RequestNumberFormat.Format(item.TriggerPrice.Value);
 			}
 			if (item.Duration.HasValue)
 			{
@@ -63,7 +63,7 @@ internal class OrderGroupRequest : OrderEntryUpdateRequest
 			}
 			if (item.Quantity.HasValue)
 			{
-				dictionary2[$"{v.낭냁()}{num}{v.낒냦()}"] = 낭냮.낿(item.Quantity.Value);
+				dictionary2[$"{v.낭냁()}{num}{v.낒냦()}"] = RequestNumberFormat.Format(item.Quantity.Value);
 			}
 			if (item.SymbolId != null)
 			{

@@ -29,7 +29,7 @@ internal class OrderModifyRequest : StrategyChangeRequest
 					v.낭낾(),
 					v.낭낡()
 				},
-				Value = 낭냮.낿(price.Value)
+				Value = RequestNumberFormat.Format(price.Value)
 			});
 		}
 		// The same local is reused for the trigger price and later the quantity.
@@ -43,7 +43,7 @@ internal class OrderModifyRequest : StrategyChangeRequest
 					v.낭낾(),
 					v.낭낲()
 				},
-				Value = 낭냮.낿(price.Value)
+				Value = RequestNumberFormat.Format(price.Value)
 			});
 		}
 		if (order.Duration.HasValue)
@@ -80,7 +80,7 @@ internal class OrderModifyRequest : StrategyChangeRequest
 					v.낭낾(),
 					v.낭낶()
 				},
-				Value = 낭냮.낿(price.Value)
+				Value = RequestNumberFormat.Format(price.Value)
 			});
 		}
 		return parameters;

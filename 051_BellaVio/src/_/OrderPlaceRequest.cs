@@ -32,15 +32,15 @@ internal class OrderPlaceRequest : OrderEntryUpdateRequest
 		}
 		if (order.Price.HasValue)
 		{
-			dictionary[v.낭냔()] = 낭냮.낿(order.Price.Value);
+			dictionary[v.낭냔()] = RequestNumberFormat.Format(order.Price.Value);
 		}
 		if (order.TriggerPrice.HasValue)
 		{
-			dictionary[v.낭냦()] = 낭냮.낿(order.TriggerPrice.Value);
+			dictionary[v.낭냦()] = RequestNumberFormat.Format(order.TriggerPrice.Value);
 		}
 		if (order.Quantity.HasValue)
 		{
-			dictionary[v.낭냳()] = 낭냮.낿(order.Quantity.Value);
+			dictionary[v.낭냳()] = RequestNumberFormat.Format(order.Quantity.Value);
 		}
 		if (order.Duration.HasValue)
 		{

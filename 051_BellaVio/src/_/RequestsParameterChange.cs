@@ -27,7 +27,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [$"{a.v.낭냐()}{order.SubOrderIndex}{a.v.낭냝()}", a.v.낭낡()],
-                    Value = 낭냮.낿(order.Price.Value)
+                    Value = RequestNumberFormat.Format(order.Price.Value)
                 });
             }
 
@@ -36,7 +36,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [$"{a.v.낭냐()}{order.SubOrderIndex}{a.v.낭냝()}", a.v.낼()],
-                    Value = 낭냮.낿(order.TrailOffset.Value)
+                    Value = RequestNumberFormat.Format(order.TrailOffset.Value)
                 });
             }
 
@@ -45,7 +45,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [$"{a.v.낭냐()}{order.SubOrderIndex}{a.v.낭냝()}", a.v.낭낲()],
-                    Value = 낭냮.낿(order.TriggerPrice.Value)
+                    Value = RequestNumberFormat.Format(order.TriggerPrice.Value)
                 });
             }
 
@@ -73,7 +73,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [$"{a.v.낭냐()}{order.SubOrderIndex}{a.v.낭냝()}", a.v.낭낶()],
-                    Value = 낭냮.낿(order.Quantity.Value)
+                    Value = RequestNumberFormat.Format(order.Quantity.Value)
                 });
             }
 
@@ -100,7 +100,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [a.v.낭났(), a.v.낭낡()],
-                    Value = 낭냮.낿(order.Price.Value)
+                    Value = RequestNumberFormat.Format(order.Price.Value)
                 });
             }
 
@@ -109,7 +109,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [a.v.낭났(), a.v.낭낲()],
-                    Value = 낭냮.낿(order.TriggerPrice.Value)
+                    Value = RequestNumberFormat.Format(order.TriggerPrice.Value)
                 });
             }
 
@@ -136,7 +136,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [a.v.낭났(), a.v.낭낶()],
-                    Value = 낭냮.낿(order.Quantity.Value)
+                    Value = RequestNumberFormat.Format(order.Quantity.Value)
                 });
             }
 
@@ -147,7 +147,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [a.v.낭낾(), a.v.낭낓()],
-                    Value = 낭냮.낿(order.StopLoss[0].PriceOffset.Value)
+                    Value = RequestNumberFormat.Format(order.StopLoss[0].PriceOffset.Value)
                 });
             }
 
@@ -157,7 +157,7 @@ namespace 넌
                 list.Add(new ParamUpdate
                 {
                     ParamId = [a.v.낭낾(), a.v.낭낻()],
-                    Value = 낭냮.낿(order.TakeProfit[0].PriceOffset.Value)
+                    Value = RequestNumberFormat.Format(order.TakeProfit[0].PriceOffset.Value)
                 });
             }
 

@@ -26,7 +26,7 @@ internal class TrailingOrderModifyRequest : OrderModifyRequest
 					v.낭낾(),
 					v.낼()
 				},
-				Value = 낭냮.낿(order.TrailOffset.Value)
+				Value = RequestNumberFormat.Format(order.TrailOffset.Value)
 			});
 		}
 		return list;

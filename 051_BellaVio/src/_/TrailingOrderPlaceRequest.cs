@@ -22,7 +22,7 @@ internal class TrailingOrderPlaceRequest : OrderPlaceRequest
 		}
 		if (order.TrailOffset.HasValue)
 		{
-			dictionary[v.낭냊()] = v.낭냻() + 낭냮.낿(order.TrailOffset.Value);
+			dictionary[v.낭냊()] = v.낭냻() + RequestNumberFormat.Format(order.TrailOffset.Value);
 		}
 		return dictionary;
 	}
