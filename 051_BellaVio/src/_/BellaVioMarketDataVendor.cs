@@ -16,17 +16,17 @@ internal class BellaVioMarketDataVendor:Vendor
 	{
 		private readonly ValratecMqttClient client;
 		private readonly HashSet<string> knownExchanges;
-		protected readonly HashSet<string> 날냎;
-		protected readonly IDictionary<string,ISymbolInfo> 날낰;
-		protected readonly IDictionary<string,IDictionary<string,IList<낭냒>>> 날낣;
+		protected readonly HashSet<string> assetCurrencies;
+		protected readonly IDictionary<string,ISymbolInfo> symbolCache;
+		protected readonly IDictionary<string,IDictionary<string,IList<낭냒>>> optionSeries;
 
 		public BellaVioMarketDataVendor(ValratecMqttClient client)
 		{
 			this.client=client;
-			this.날낰=new Dictionary<string,ISymbolInfo>();
-			this.날낣=new Dictionary<string,IDictionary<string,IList<낭냒>>>();
+			this.symbolCache=new Dictionary<string,ISymbolInfo>();
+			this.optionSeries=new Dictionary<string,IDictionary<string,IList<낭냒>>>();
 			this.knownExchanges=new HashSet<string>();
-			this.날냎=new HashSet<string>();
+			this.assetCurrencies=new HashSet<string>();
 		}
 		public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
 		{
@@ -83,16 +83,16 @@ internal class BellaVioMarketDataVendor:Vendor
 			}
 			// The caches are cleared so a reconnect builds them again and repeats the exchange and
 			// asset messages.
-			this.날냎?.Clear();
+			this.assetCurrencies?.Clear();
 			this.knownExchanges?.Clear();
-			this.날낰?.Clear();
-			if(this.날낣!=null)
+			this.symbolCache?.Clear();
+			if(this.optionSeries!=null)
 			{
-				foreach(IDictionary<string,IList<낭냒>> series in this.날낣.Values)
+				foreach(IDictionary<string,IList<낭냒>> series in this.optionSeries.Values)
 				{
 					series.Clear();
 				}
-				this.날낣.Clear();
+				this.optionSeries.Clear();
 			}
 		}
 		public override PingResult Ping()
@@ -211,9 +211,9 @@ internal class BellaVioMarketDataVendor:Vendor
 					future.Group=requestParameters.Root;
 				}
 				// The first object stored for a symbol is kept and later ones are ignored.
-				if(!this.날낰.ContainsKey(future.SymbolId))
+				if(!this.symbolCache.ContainsKey(future.SymbolId))
 				{
-					this.날낰[future.SymbolId]=future;
+					this.symbolCache[future.SymbolId]=future;
 				}
 				list.Add(CreateSymbolInfo(future));
 			}
@@ -264,10 +264,10 @@ internal class BellaVioMarketDataVendor:Vendor
 						ExpirationDate=val.GetValueOrDefault()
 					};
 					IDictionary<string,IList<낭냒>> dictionary;
-					if(!this.날낣.TryGetValue(requestParameters.UnderlierId,out dictionary))
+					if(!this.optionSeries.TryGetValue(requestParameters.UnderlierId,out dictionary))
 					{
 						dictionary=new Dictionary<string,IList<낭냒>>();
-						this.날낣[requestParameters.UnderlierId]=dictionary;
+						this.optionSeries[requestParameters.UnderlierId]=dictionary;
 					}
 					IList<낭냒> list4;
 					if(!dictionary.TryGetValue(message.Id,out list4))
@@ -291,7 +291,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			// Strikes come from the cache that GetOptionSeries fills. Each series is handed out
 			// only once and then removed, and the underlier entry goes when its last series is
 			// gone. Asking again without reloading the series returns an empty list.
-			if(this.날낣.TryGetValue(requestParameters.UnderlierId,out dictionary)&&dictionary.TryGetValue(requestParameters.SerieId,out list2))
+			if(this.optionSeries.TryGetValue(requestParameters.UnderlierId,out dictionary)&&dictionary.TryGetValue(requestParameters.SerieId,out list2))
 			{
 				foreach(낭냒 option in list2)
 				{
@@ -301,7 +301,7 @@ internal class BellaVioMarketDataVendor:Vendor
 				dictionary.Remove(requestParameters.SerieId);
 				if(dictionary.Count==0)
 				{
-					this.날낣.Remove(requestParameters.UnderlierId);
+					this.optionSeries.Remove(requestParameters.UnderlierId);
 				}
 			}
 			return list;
@@ -320,9 +320,9 @@ internal class BellaVioMarketDataVendor:Vendor
 			List<MessageSymbol> list=new List<MessageSymbol>();
 			foreach(낭넃 symbol in this.client.GetDefinitions(symbolIds,token))
 			{
-				if(!this.날낰.ContainsKey(symbol.SymbolId))
+				if(!this.symbolCache.ContainsKey(symbol.SymbolId))
 				{
-					this.날낰[symbol.SymbolId]=symbol;
+					this.symbolCache[symbol.SymbolId]=symbol;
 				}
 				MessageSymbol message=this.CreateMessageSymbol(symbol);
 				this.AddExchange(message.ExchangeId);
@@ -834,7 +834,7 @@ internal class BellaVioMarketDataVendor:Vendor
 			{
 				return;
 			}
-			if(!this.날냎.Add(symbol.CurrencyCode))
+			if(!this.assetCurrencies.Add(symbol.CurrencyCode))
 			{
 				return;
 			}

@@ -179,7 +179,7 @@ namespace 낭
             IList<MessageAsset> assets = base.GetAssets(token);
             foreach (AccountState balance in this.balances.Values)
             {
-                if (!날냎.Contains(balance.Currency))
+                if (!assetCurrencies.Contains(balance.Currency))
                 {
                     assets.Add(CreateAsset(balance.Currency));
                 }
@@ -1387,7 +1387,7 @@ namespace 낭
         private bool TryGetSymbol(string symbolId, out 낭넃 symbol)
         {
             symbol = null;
-            if (!날낰.ContainsKey(symbolId))
+            if (!symbolCache.ContainsKey(symbolId))
             {
                 // Unknown symbols are requested with a 20-second limit. The cache is then checked
                 // again, and false is returned if the symbol is still absent or is not of the
@@ -1401,7 +1401,7 @@ namespace 낭
                     });
                 }
             }
-            if (!날낰.TryGetValue(symbolId, out ISymbolInfo cached))
+            if (!symbolCache.TryGetValue(symbolId, out ISymbolInfo cached))
             {
                 return false;
             }
@@ -1458,7 +1458,7 @@ namespace 낭
         }
         private bool IsSymbolMissing(PositionSet positionSet)
         {
-            return !날낰.ContainsKey(positionSet.Symbol);
+            return !symbolCache.ContainsKey(positionSet.Symbol);
         }
     }
 }
