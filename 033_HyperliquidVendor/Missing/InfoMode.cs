@@ -4,7 +4,7 @@ using HyperliquidVendor.API;
 namespace 낣
 {
 	/// <summary>
-	/// The connection settings under the name the vendor uses: the REST and WebSocket endpoints, the Mainnet switch and,
+	/// The connection settings the vendor builds (HyperliquidConverter.CreateSettings): the REST and WebSocket endpoints, the Mainnet switch and,
 	/// in Trading mode, the wallet (user) and its secret key.
 	/// </summary>
 	internal class HyperliquidVendorSettings : HyperliquidConnectionSettings
