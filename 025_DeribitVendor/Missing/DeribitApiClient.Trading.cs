@@ -17,8 +17,8 @@ namespace 냎
 
         internal 냎넁[] GetPositions(CancellationToken token, 냎냻 currency, out 냎냼 error) => this.낒(token, currency, out error);
 
-        internal bool PlaceOrder(CancellationToken token, string instrumentName, double amount, 냎낻 side, 냎냱 orderType, 냎낔 timeInForce, double price,
-            double triggerPrice, bool postOnly, bool reduceOnly, 냎냠 trigger, string label, out 냎냼 error) =>
+        internal bool PlaceOrder(CancellationToken token, string instrumentName, double amount, DeribitSide side, DeribitOrderType orderType, DeribitTimeInForce timeInForce, double price,
+            double triggerPrice, bool postOnly, bool reduceOnly, DeribitTriggerType trigger, string label, out 냎냼 error) =>
             this.낿(token, instrumentName, amount, side, orderType, timeInForce, price, triggerPrice, postOnly, reduceOnly, trigger, label, out error);
 
         internal bool EditOrder(CancellationToken token, string orderId, double amount, double price, double triggerPrice, bool postOnly, bool reduceOnly, out 냎냼 error) =>

@@ -34,7 +34,7 @@ namespace DeribitVendor
             (commission * 100m).ToString("0.####", CultureInfo.InvariantCulture) + "%";
         public static Side Convert(DeribitDirection direction) => direction == DeribitDirection.Sell ? Side.Sell : Side.Buy;
 
-        public static 냎낻 Convert(Side side) => side == Side.Sell ? 냎낻.Sell : 냎낻.Buy;
+        public static DeribitSide Convert(Side side) => side == Side.Sell ? DeribitSide.Sell : DeribitSide.Buy;
 
         public static TimeInForce Convert(DeribitTimeInForce tif) => tif switch
         {

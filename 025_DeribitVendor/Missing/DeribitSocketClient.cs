@@ -62,7 +62,7 @@ namespace 냎
 
         protected override void ParseResponse(DeribitResponseWaiter<DeribitResponse> response, JContainer result) => this.낿(response, result);
 
-        protected virtual void 낿(냎넄<DeribitResponse> message, JContainer data)
+        protected virtual void 낿(DeribitPendingRequest<DeribitResponse> message, JContainer data)
         {
             if (message.Method == PublicDataSubKeys.endpoint_get_tradingview_chart_data)
             {

@@ -34,25 +34,25 @@ namespace 냎
     }
 
     /// <summary>A pending request with the method it asked.</summary>
-    internal class 냎넄<T> : DeribitVendor.ResponseWaiter<T>
+    internal class DeribitPendingRequest<T> : DeribitVendor.ResponseWaiter<T>
     {
-        public 냎넄(long requestId) : base(requestId)
+        public DeribitPendingRequest(long requestId) : base(requestId)
         {
         }
     }
 
     /// <summary>A typed reply under the signed client's name: the part's JsonRpcResult.</summary>
-    internal class 냎넇<T> : JsonRpcResult<T>
+    internal class DeribitRpcResult<T> : JsonRpcResult<T>
     {
     }
 
     /// <summary>One page of a paged history reply: the part's DataListResult.</summary>
-    internal class 냎냴<T> : DataListResult<T>
+    internal class DeribitPage<T> : DataListResult<T>
     {
     }
 
     /// <summary>HMAC signing of the login: the secret is turned into hex key text once, then signs each login.</summary>
-    internal static class 냎냡
+    internal static class DeribitLoginSigner
     {
         internal static string 낒(string secret) => SignatureHelper.ToHexString(secret ?? string.Empty);
 
@@ -63,19 +63,19 @@ namespace 냎
     // models of DeribitTradingModels.cs, joined by aliases in GlobalUsings.cs. Its three paged history requests are, in
     // the order the part lists them (constants.cs: deposits, transfers, withdrawals), 낿, 낒 and 낭: the deposit (냎낚) and
     // withdrawal (냎낾) records are the part's (aliases); the transfer record, which no report reads:
-    internal class 냎낲
+    internal class DeribitTransfer
     {
     }
 
     [JsonConverter(typeof(StringEnumConverter))]
-    internal enum 냎낻
+    internal enum DeribitSide
     {
         [EnumMember(Value = "buy")] Buy,
         [EnumMember(Value = "sell")] Sell,
     }
 
     [JsonConverter(typeof(StringEnumConverter))]
-    internal enum 냎냱
+    internal enum DeribitOrderType
     {
         [EnumMember(Value = "limit")] Limit,
         [EnumMember(Value = "market")] Market,
@@ -84,7 +84,7 @@ namespace 냎
     }
 
     [JsonConverter(typeof(StringEnumConverter))]
-    internal enum 냎낔
+    internal enum DeribitTimeInForce
     {
         [EnumMember(Value = "good_til_cancelled")] GoodTillCancelled,
         [EnumMember(Value = "fill_or_kill")] FillOrKill,
@@ -92,7 +92,7 @@ namespace 냎
     }
 
     [JsonConverter(typeof(StringEnumConverter))]
-    internal enum 냎냠
+    internal enum DeribitTriggerType
     {
         // The values are those of the "Trigger on" selector (constants.cs: index 0, last 1, mark 2), which the trading
         // vendor casts to this type; None when no trigger was chosen.

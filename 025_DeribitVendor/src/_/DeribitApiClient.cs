@@ -16,10 +16,10 @@ namespace 냎
     {
         private readonly string apiKey = key;
         /// <summary>
-        /// The secret is passed through 냎냡.낒 once here, and that result is what later signs every
+        /// The secret is passed through DeribitLoginSigner.낒 once here, and that result is what later signs every
         /// login request.
         /// </summary>
-        private readonly string apiSecret = 냎냡.낒(secret);
+        private readonly string apiSecret = DeribitLoginSigner.낒(secret);
         private 냎남 session;
         private readonly Stopwatch pingStopwatch = new();
 
@@ -85,15 +85,15 @@ namespace 냎
         /// Replies are deserialized by request method so each caller gets its own typed result;
         /// methods not listed here fall through to the base parser.
         /// </summary>
-        protected override void 낿(냎넄<냎냮> message, JContainer data)
+        protected override void 낿(DeribitPendingRequest<냎냮> message, JContainer data)
         {
             switch (message.Method)
             {
                 case 냎낣.냎낒낿:
-                    message.Response = data.ToObject<냎넇<냎냔>>();
+                    message.Response = data.ToObject<DeribitRpcResult<냎냔>>();
                     break;
                 case 냎낣.냎낒낒:
-                    message.Response = data.ToObject<냎넇<냎냚[]>>();
+                    message.Response = data.ToObject<DeribitRpcResult<냎냚[]>>();
                     break;
                 case 냎낣.냎낒낭:
                     // The stopwatch is started in the send override for this same method, so the
@@ -105,22 +105,22 @@ namespace 냎
                         this.PingTime = this.pingStopwatch.Elapsed;
                     }
 
-                    message.Response = data.ToObject<냎넇<냎넁[]>>();
+                    message.Response = data.ToObject<DeribitRpcResult<냎넁[]>>();
                     break;
                 case 냎낣.냎낒냶:
-                    message.Response = data.ToObject<냎넇<냎남>>();
+                    message.Response = data.ToObject<DeribitRpcResult<냎남>>();
                     break;
                 case 냎낣.냎낒냎:
-                    message.Response = data.ToObject<냎넇<냎낶>>();
+                    message.Response = data.ToObject<DeribitRpcResult<냎낶>>();
                     break;
                 case 냎낣.냎낒낰:
-                    message.Response = data.ToObject<냎넇<냎냴<냎낚>>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitPage<냎낚>>>();
                     break;
                 case 냎낣.냎낒넌:
-                    message.Response = data.ToObject<냎넇<냎냴<냎낲>>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitPage<DeribitTransfer>>>();
                     break;
                 case 냎낣.냎낒낣:
-                    message.Response = data.ToObject<냎넇<냎냴<냎낾>>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitPage<냎낾>>>();
                     break;
                 default:
                     base.낿(message, data);
@@ -223,13 +223,13 @@ namespace 냎
                     [냎낣.냎낒냬] = offset
                 }
             };
-            var result = this.낿<냎냴<냎낚>>(request, cancellationToken, out error);
+            var result = this.낿<DeribitPage<냎낚>>(request, cancellationToken, out error);
             // Paged history methods unwrap the page and return only its Data array, so paging
             // fields in the reply are dropped.
             return result?.Result != null ? result.Result.Data : null;
         }
 
-        internal 냎낲[] 낒(CancellationToken cancellationToken, 냎냻 currency, int count, int offset, out 냎냼 error)
+        internal DeribitTransfer[] 낒(CancellationToken cancellationToken, 냎냻 currency, int count, int offset, out 냎냼 error)
         {
             var request = new 냎냧
             {
@@ -241,7 +241,7 @@ namespace 냎
                     [냎낣.냎낒냬] = offset
                 }
             };
-            var result = this.낿<냎냴<냎낲>>(request, cancellationToken, out error);
+            var result = this.낿<DeribitPage<DeribitTransfer>>(request, cancellationToken, out error);
             return result?.Result != null ? result.Result.Data : null;
         }
 
@@ -257,17 +257,17 @@ namespace 냎
                     [냎낣.냎낒냬] = offset
                 }
             };
-            var result = this.낿<냎냴<냎낾>>(request, cancellationToken, out error);
+            var result = this.낿<DeribitPage<냎낾>>(request, cancellationToken, out error);
             return result?.Result != null ? result.Result.Data : null;
         }
 
         /// <summary>
         /// Side picks the request method, buy or sell; every other field is shared.
         /// </summary>
-        internal bool 낿(CancellationToken cancellationToken, string instrumentName, double amount, 냎낻 side, 냎냱 orderType, 냎낔 timeInForce, double price, double triggerPrice, bool postOnly,
-            bool reduceOnly, 냎냠 trigger, string label, out 냎냼 error)
+        internal bool 낿(CancellationToken cancellationToken, string instrumentName, double amount, DeribitSide side, DeribitOrderType orderType, DeribitTimeInForce timeInForce, double price, double triggerPrice, bool postOnly,
+            bool reduceOnly, DeribitTriggerType trigger, string label, out 냎냼 error)
         {
-            var method = side == 냎낻.Buy ? 냎낣.냎냽 : 냎낣.냎낝;
+            var method = side == DeribitSide.Buy ? 냎낣.냎냽 : 냎낣.냎낝;
             var request = new 냎냧
             {
                 Method = method,
@@ -350,12 +350,12 @@ namespace 냎
         /// </summary>
         internal bool 낒(CancellationToken cancellationToken, string instrumentName, out 냎냼 error)
         {
-            return this.ClosePosition(cancellationToken, instrumentName, 냎냱.Market, double.NaN, out error);
+            return this.ClosePosition(cancellationToken, instrumentName, DeribitOrderType.Market, double.NaN, out error);
         }
 
         internal bool 낿(CancellationToken cancellationToken, string instrumentName, double price, out 냎냼 error)
         {
-            return this.ClosePosition(cancellationToken, instrumentName, 냎냱.Limit, price, out error);
+            return this.ClosePosition(cancellationToken, instrumentName, DeribitOrderType.Limit, price, out error);
         }
 
         /// <summary>
@@ -377,7 +377,7 @@ namespace 냎
             return error == null && result != null;
         }
 
-        private bool ClosePosition(CancellationToken cancellationToken, string instrumentName, 냎냱 orderType, double price, out 냎냼 error)
+        private bool ClosePosition(CancellationToken cancellationToken, string instrumentName, DeribitOrderType orderType, double price, out 냎냼 error)
         {
             var request = new 냎냧
             {
@@ -441,7 +441,7 @@ namespace 냎
             // millisecond timestamp.
             var nonce = 냎낣.냎낒냞;
             var data = 냎낣.냎냻;
-            var signature = 냎냡.낿(this.apiSecret, $"{timestamp}\n{nonce}\n{data}");
+            var signature = DeribitLoginSigner.낿(this.apiSecret, $"{timestamp}\n{nonce}\n{data}");
             var request = new 냎냧
             {
                 Method = 냎낣.냎낒냶,

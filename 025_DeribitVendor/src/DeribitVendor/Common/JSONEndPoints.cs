@@ -7,9 +7,9 @@ using Direction = DeribitVendor.DeribitDirection;
 using EntryType = DeribitVendor.DeribitOrderBookAction;
 using OptionsChainStrike = DeribitVendor.Entities.Instrument;
 using OrderState = DeribitVendor.DeribitOrderState;
-using OrderType = 냎.냎냱;
-using TIF = 냎.냎낔;
-using TriggerType = 냎.냎냠;
+using OrderType = 냎.DeribitOrderType;
+using TIF = 냎.DeribitTimeInForce;
+using TriggerType = 냎.DeribitTriggerType;
 
 namespace DeribitVendor.Common
 {
