@@ -39,7 +39,7 @@ namespace CryptoComVendor.API
     internal static class CryptoComPeriodConverter
     {
         /// <summary>The exchange's candle interval of a period; none where CryptoComPeriod has no such interval.</summary>
-        internal static CryptoComPeriod? ToInterval(Period period) => Array.IndexOf(넌.넌낫.Periods, period) is int i and >= 0 ? (CryptoComPeriod)i : null;
+        internal static CryptoComPeriod? ToInterval(Period period) => Array.IndexOf(넌.TradingConverters.Periods, period) is int i and >= 0 ? (CryptoComPeriod)i : null;
     }
 
     /// <summary>A symbol the market stream subscribes, with the symbol its pushes are handed with.</summary>

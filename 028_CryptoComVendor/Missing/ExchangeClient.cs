@@ -23,10 +23,10 @@ namespace 냶
         private readonly PrivateApi api;
         private CryptoComWebsocket socket;
         private (long id, TaskCompletionSource<JObject> answer) reply;
-        private Action<냶납> accountUpdated;
-        private Action<냶낙> orderUpdated;
-        private Action<냶냂> tradeReceived;
-        private Action<넌냛> positionUpdated;
+        private Action<ExchangeAccountBalance> accountUpdated;
+        private Action<ExchangeOrder> orderUpdated;
+        private Action<ExchangeTrade> tradeReceived;
+        private Action<ExchangePosition> positionUpdated;
 
         public CryptoComExchangeClient(PrivateApi api) => this.api = api;
 
@@ -85,19 +85,19 @@ namespace 냶
             switch ((string)result["channel"])
             {
                 case CryptoComWSChannels.UserOrder:
-                    foreach (var order in data.ToObject<냶낙[]>())
+                    foreach (var order in data.ToObject<ExchangeOrder[]>())
                         orderUpdated?.Invoke(order);
                     break;
                 case CryptoComWSChannels.UserTrade:
-                    foreach (var trade in data.ToObject<냶냂[]>())
+                    foreach (var trade in data.ToObject<ExchangeTrade[]>())
                         tradeReceived?.Invoke(trade);
                     break;
                 case CryptoComWSChannels.UserBalance:
-                    foreach (var account in data.ToObject<냶납[]>())
+                    foreach (var account in data.ToObject<ExchangeAccountBalance[]>())
                         accountUpdated?.Invoke(account);
                     break;
                 case CryptoComWSChannels.UserPositions:
-                    foreach (var position in data.ToObject<넌냛[]>())
+                    foreach (var position in data.ToObject<ExchangePosition[]>())
                         positionUpdated?.Invoke(position);
                     break;
                 default:
@@ -106,53 +106,53 @@ namespace 냶
             }
         }
 
-        internal void 낿(Action<냶납> handler) => accountUpdated += handler;
-        internal void 낿(Action<냶낙> handler) => orderUpdated += handler;
-        internal void 낿(Action<냶냂> handler) => tradeReceived += handler;
-        internal void 낿(Action<넌냛> handler) => positionUpdated += handler;
-        internal void 낒(Action<냶납> handler) => accountUpdated -= handler;
-        internal void 낒(Action<냶낙> handler) => orderUpdated -= handler;
-        internal void 낒(Action<냶냂> handler) => tradeReceived -= handler;
-        internal void 낒(Action<넌냛> handler) => positionUpdated -= handler;
+        internal void 낿(Action<ExchangeAccountBalance> handler) => accountUpdated += handler;
+        internal void 낿(Action<ExchangeOrder> handler) => orderUpdated += handler;
+        internal void 낿(Action<ExchangeTrade> handler) => tradeReceived += handler;
+        internal void 낿(Action<ExchangePosition> handler) => positionUpdated += handler;
+        internal void 낒(Action<ExchangeAccountBalance> handler) => accountUpdated -= handler;
+        internal void 낒(Action<ExchangeOrder> handler) => orderUpdated -= handler;
+        internal void 낒(Action<ExchangeTrade> handler) => tradeReceived -= handler;
+        internal void 낒(Action<ExchangePosition> handler) => positionUpdated -= handler;
 
         /// <summary>The account's balances (private/get-account-summary).</summary>
-        internal 냶납[] 낒(CancellationToken token, out string error) =>
+        internal ExchangeAccountBalance[] 낒(CancellationToken token, out string error) =>
             Items(Call<AccountList>(CryptoComWSMethods.AccountRequestMethod, new { }, token), r => r.Accounts, out error);
 
         /// <summary>The open orders (private/get-open-orders).</summary>
-        internal 냶낙[] 낭(CancellationToken token, out string error) =>
-            Items(Call<CryptoComRestResponse<냶낙>>(CryptoComWSMethods.OpenOrdersRequestMethod, new { }, token), r => r.OrderList, out error);
+        internal ExchangeOrder[] 낭(CancellationToken token, out string error) =>
+            Items(Call<CryptoComRestResponse<ExchangeOrder>>(CryptoComWSMethods.OpenOrdersRequestMethod, new { }, token), r => r.OrderList, out error);
 
         /// <summary>The positions (private/get-positions).</summary>
-        internal 넌냛[] 넌(CancellationToken token, out string error) =>
-            Items(Call<CryptoComVendor.API.Objects.Common.CryptoComResponseData<넌냛[]>>(CryptoComWSMethods.GetPositionsRequestMethod, new { }, token), r => r.Data, out error);
+        internal ExchangePosition[] 넌(CancellationToken token, out string error) =>
+            Items(Call<CryptoComVendor.API.Objects.Common.CryptoComResponseData<ExchangePosition[]>>(CryptoComWSMethods.GetPositionsRequestMethod, new { }, token), r => r.Data, out error);
 
         /// <summary>A page of the user's trades in [from, to) (ms), newest first (private/get-trades, one a second).</summary>
-        internal 냶냂[] 낿(long from, long to, int pageSize, CancellationToken token, out string error)
+        internal ExchangeTrade[] 낿(long from, long to, int pageSize, CancellationToken token, out string error)
         {
             RateLimits.GetDerivativeUserTrades.Wait();
-            return Items(Call<UserTradesResponse<냶냂>>(CryptoComWSMethods.Trades_GetMethodName, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.TradesList, out error);
+            return Items(Call<UserTradesResponse<ExchangeTrade>>(CryptoComWSMethods.Trades_GetMethodName, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.TradesList, out error);
         }
 
         /// <summary>A page of the order history in [from, to) (ms), newest first (private/get-order-history, one a second).</summary>
-        internal 냶낙[] 낒(long from, long to, int pageSize, CancellationToken token, out string error)
+        internal ExchangeOrder[] 낒(long from, long to, int pageSize, CancellationToken token, out string error)
         {
             RateLimits.GetDerivativeOrdersHistory.Wait();
-            return Items(Call<CryptoComRestResponse<냶낙>>(CryptoComWSMethods.OrderHistoryRequestMethod, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.OrderList, out error);
+            return Items(Call<CryptoComRestResponse<ExchangeOrder>>(CryptoComWSMethods.OrderHistoryRequestMethod, new { start_time = from, end_time = to, page_size = pageSize }, token), r => r.OrderList, out error);
         }
 
         /// <summary>The symbol's tickers (public REST).</summary>
-        internal CryptoComTicker[] 낒(냶넌 symbol, CancellationToken token, out string error)
+        internal CryptoComTicker[] 낒(ITradingInstrument symbol, CancellationToken token, out string error)
         {
             error = null;
             return api.GetTickers(symbol.Id, token).ToObject<CryptoComTicker[]>();
         }
 
-        internal OrderResult 낿(넌냒 request, CancellationToken token) => Order(CryptoComWSMethods.Order_CreateMethodName, request.Request, token);
+        internal OrderResult 낿(NewOrderRequest request, CancellationToken token) => Order(CryptoComWSMethods.Order_CreateMethodName, request.Request, token);
 
-        internal OrderResult 낿(넌넊 request, CancellationToken token) => Order(CryptoComWSMethods.Order_CancelMethodName, request, token);
+        internal OrderResult 낿(CancelOrderParameters request, CancellationToken token) => Order(CryptoComWSMethods.Order_CancelMethodName, request, token);
 
-        internal OrderResult 낿(넌냃 request, CancellationToken token) => Order(CryptoComWSMethods.ClosePositionMethod, request, token);
+        internal OrderResult 낿(ClosePositionRequest request, CancellationToken token) => Order(CryptoComWSMethods.ClosePositionMethod, request, token);
 
         protected OrderResult Order(string method, object request, CancellationToken token)
         {

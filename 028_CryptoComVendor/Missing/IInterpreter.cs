@@ -32,8 +32,8 @@ namespace CryptoComVendor.Protocol.V2
         }
     }
 
-    /// <summary>A symbol of one market client (the trading vendor's 냶넌: its requests read the id).</summary>
-    internal class ExchangeSymbol : global::CryptoComVendor.API.Objects.Common.CryptoComBaseData, 냶.냶넌
+    /// <summary>A symbol of one market client (the trading vendor's ITradingInstrument: its requests read the id).</summary>
+    internal class ExchangeSymbol : global::CryptoComVendor.API.Objects.Common.CryptoComBaseData, 냶.ITradingInstrument
     {
         public string Id { get; set; }
         public string Base { get; set; }
@@ -59,16 +59,16 @@ namespace CryptoComVendor.Protocol.V2
         ExchangeSymbol GetExchangeSymbol(string symbol);
 
         /// <summary>The balance calculator's names (as 냶낰): a symbol's exchange symbol and the client keeping its balances.</summary>
-        냶.냶넌 GetDerivativeBySymbolId(string symbolId) => GetExchangeSymbol(symbolId);
-        냶.IBalancesProvider GetBalancesProviderByDerivative(냶.냶넌 symbol) => symbol is ExchangeSymbol s ? GetClient(s) as 냶.IBalancesProvider : null;
+        냶.ITradingInstrument GetDerivativeBySymbolId(string symbolId) => GetExchangeSymbol(symbolId);
+        냶.IBalancesProvider GetBalancesProviderByDerivative(냶.ITradingInstrument symbol) => symbol is ExchangeSymbol s ? GetClient(s) as 냶.IBalancesProvider : null;
     }
 
-    /// <summary>The vendor the order types read (넌냹, as the spot vendor CryptoComSpotVendor names it).</summary>
-    internal interface IMarginTradingVendor : 넌.넌냹 { }
+    /// <summary>The vendor the order types read (IMarginTrading, as the spot vendor CryptoComSpotVendor names it).</summary>
+    internal interface IMarginTradingVendor : 넌.IMarginTrading { }
 }
 
 namespace 냶
 {
     /// <summary>A symbol of a derivatives market client (the balance calculator reckons its balance with leverage).</summary>
-    internal class 냶낗 : CryptoComVendor.Protocol.V2.ExchangeSymbol { }
+    internal class DerivativeSymbol : CryptoComVendor.Protocol.V2.ExchangeSymbol { }
 }

@@ -32,8 +32,8 @@ namespace CryptoComVendor.Protocol.V2
             {
                 foreach (JToken item in api.GetInstruments(connectRequestParameters.CancellationToken))
                 {
-                    // A derivatives market's symbols are 냶낗 (the balance calculator reckons them with leverage).
-                    var symbol = symbolType == SymbolType.Crypto ? new ExchangeSymbol() : new 냶.냶낗();
+                    // A derivatives market's symbols are DerivativeSymbol (the balance calculator reckons them with leverage).
+                    var symbol = symbolType == SymbolType.Crypto ? new ExchangeSymbol() : new 냶.DerivativeSymbol();
                     symbol.Id = (string)item["id"];
                     symbol.Base = (string)item["base"];
                     symbol.Quote = (string)item["quote"];

@@ -1,10 +1,10 @@
 global using CryptoComPlaceOrderRequest = 넌.CreateOrderRequest;
 global using CryptoSymbolInfo = CryptoComVendor.Protocol.V2.ExchangeSymbol;
 global using CryptoComCancelOrderRequest = CryptoComVendor.API.Entities.ClosePositionInfo;
-global using ComplexBalanceItem = 냶.냶납;
-global using OrderItemBase = 냶.냶낭;
-global using UserOrderItem = 냶.냶낙;
-global using UserTradeItem = 냶.냶냂;
+global using ComplexBalanceItem = 냶.ExchangeAccountBalance;
+global using OrderItemBase = 냶.ITradingOrder;
+global using UserOrderItem = 냶.ExchangeOrder;
+global using UserTradeItem = 냶.ExchangeTrade;
 using Clients;
 using CryptoComVendor.Api.Connection;
 using CryptoComVendor.Api.Constants;
@@ -30,10 +30,10 @@ namespace CryptoComVendor.Entity
     }
 
     /// <summary>A margin order (private/margin/*, user.margin.order); the connector marks it apart from spot orders.</summary>
-    internal class MarginUserOrderItem : 냶낙 { }
+    internal class MarginUserOrderItem : ExchangeOrder { }
 
     /// <summary>A margin trade (private/margin/get-trades, user.margin.trade).</summary>
-    internal class CryptoComMarginTransfer : 냶냂 { }
+    internal class CryptoComMarginTransfer : ExchangeTrade { }
 
     /// <summary>What the connector hands an order update to (the trading vendor's open-order book).</summary>
     internal interface IOrderUpdatesHandler

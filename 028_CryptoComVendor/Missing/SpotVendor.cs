@@ -19,11 +19,11 @@ namespace 냶
         internal bool 낿(CancellationToken token, out string error) => Connect(token, out error);
         internal void 낿() => Disconnect();
 
-        internal 냶넎[] 낒(CancellationToken token, out string error) => Rest(() => Api.GetInstruments(token).ToObject<냶넎[]>(), out error);
+        internal SpotPair[] 낒(CancellationToken token, out string error) => Rest(() => Api.GetInstruments(token).ToObject<SpotPair[]>(), out error);
 
         /// <summary>The count of candles of the period ending at the time.</summary>
-        internal 넌널[] 낿(냶넌 symbol, CryptoComPeriod period, DateTime to, long count, CancellationToken token, out string error) =>
-            Rest(() => Api.GetCandles(symbol.Id, period.GetEnumMember(), count, to, token).ToObject<넌널[]>(), out error);
+        internal SpotCandle[] 낿(ITradingInstrument symbol, CryptoComPeriod period, DateTime to, long count, CancellationToken token, out string error) =>
+            Rest(() => Api.GetCandles(symbol.Id, period.GetEnumMember(), count, to, token).ToObject<SpotCandle[]>(), out error);
 
         internal static T[] Rest<T>(Func<T[]> call, out string error)
         {
@@ -39,31 +39,31 @@ namespace 냶
             }
         }
 
-        internal void 낭(냶넌 symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Quote, incremental);
-        internal void 넌(냶넌 symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Book, incremental);
-        internal void 낿(냶넌 symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Trade, incremental);
-        internal void 낰(냶넌 symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Quote, incremental);
-        internal void 낣(냶넌 symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Book, incremental);
-        internal void 냶(냶넌 symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Trade, incremental);
+        internal void 낭(ITradingInstrument symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Quote, incremental);
+        internal void 넌(ITradingInstrument symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Book, incremental);
+        internal void 낿(ITradingInstrument symbol, bool incremental) => Subscribe(new SpotSymbol(symbol.Id), ChannelType.Trade, incremental);
+        internal void 낰(ITradingInstrument symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Quote, incremental);
+        internal void 낣(ITradingInstrument symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Book, incremental);
+        internal void 냶(ITradingInstrument symbol, bool incremental) => Unsubscribe(new SpotSymbol(symbol.Id), ChannelType.Trade, incremental);
     }
 
     /// <summary>A spot pair as CryptoComSpotVendor keeps it: the part's Instrument.</summary>
-    internal class 냶넎 : Instrument { }
+    internal class SpotPair : Instrument { }
 }
 
 namespace 넌
 {
     /// <summary>The instrument's base: the part's currency-name formatting.</summary>
-    internal abstract class 넌냢 : CryptoComBaseData
+    internal abstract class InstrumentBase : CryptoComBaseData
     {
         protected string 낿(string currency) => FormatCurrencyName(currency);
     }
 
     /// <summary>A candle of CryptoComSpotVendor's history: the part's CryptoComResponseCandlestick.</summary>
-    internal class 넌널 : CryptoComResponseCandlestick { }
+    internal class SpotCandle : CryptoComResponseCandlestick { }
 
     /// <summary>A vendor that says whether it trades on margin (the order types read it): the part's IMarginTradingSupport.</summary>
-    internal interface 넌냹 : CryptoComVendor.API.IMarginTradingSupport { }
+    internal interface IMarginTrading : CryptoComVendor.API.IMarginTradingSupport { }
 }
 
 namespace CryptoComVendor.Protocol.V2

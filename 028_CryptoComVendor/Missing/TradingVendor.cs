@@ -18,26 +18,26 @@ namespace 냶
 {
     /// <summary>A symbol as the trading vendor's requests read it (its instrument id) and the balance calculator its
     /// leverage: the part's ICryptoComInstrument.</summary>
-    internal interface 냶넌 : ICryptoComInstrument { }
+    internal interface ITradingInstrument : ICryptoComInstrument { }
 
     /// <summary>An exchange order as the trading vendor reads it: the part's ICryptoComOrder.</summary>
-    internal interface 냶낭 : ICryptoComOrder { }
+    internal interface ITradingOrder : ICryptoComOrder { }
 
     /// <summary>An order listed by the REST calls or pushed on user.order: the part's CryptoComOrder; 냚난 is its
     /// creation time (ms), the paging key of the order history.</summary>
-    internal class 냶낙 : CryptoComOrder, 냶낭
+    internal class ExchangeOrder : CryptoComOrder, ITradingOrder
     {
         public long 냚난 => CreateTime;
     }
 
     /// <summary>A trade listed by private/get-trades or pushed on user.trade; 냵낫 is its time (ms), the paging key.</summary>
-    internal class 냶냂 : UserTrade
+    internal class ExchangeTrade : UserTrade
     {
         public long 냵낫 => createTime;
     }
 
     /// <summary>The account's balance: the part's AccountBalance (user.balance, account summary).</summary>
-    internal class 냶납 : AccountBalance, CryptoComVendor.Entity.ICryptoComAccount
+    internal class ExchangeAccountBalance : AccountBalance, CryptoComVendor.Entity.ICryptoComAccount
     {
         public string FormattedCurrency => Currency;
         public double Cash => Balance;
@@ -59,7 +59,7 @@ namespace 냶
     /// The trading vendor's base: the market's data client (symbols 냵냍, quotes) over the exchange client CryptoComExchangeClient, whose
     /// user stream it connects after the symbols; it converts the exchange's trades and gives client order ids.
     /// </summary>
-    internal abstract class CryptoComTradingVendorBase : 넌냨
+    internal abstract class CryptoComTradingVendorBase : OrderKeepingMarketClient
     {
         private readonly CryptoComExchangeClient client;
 
@@ -91,7 +91,7 @@ namespace 냶
             TradeId = trade.Id,
             OrderId = trade.OrderId,
             AccountId = a.o.넊(),
-            Side = 넌낫.낿(trade.Side),
+            Side = TradingConverters.낿(trade.Side),
             Price = trade.Price,
             Quantity = trade.Quantity,
             DateTime = trade.CreationTimeUTC,
@@ -105,16 +105,16 @@ namespace 넌
     /// A market vendor in the composite that keeps the account's open orders (낦낞): an order update keeps an open
     /// order and pushes it; an order that left the book goes to the history and is closed.
     /// </summary>
-    internal abstract class 넌냨 : MarketDataClient
+    internal abstract class OrderKeepingMarketClient : MarketDataClient
     {
         protected readonly Dictionary<string, MessageOpenOrder> 낦낞 = new Dictionary<string, MessageOpenOrder>();
 
         private readonly 냶.CryptoComSpotClient connection;
 
-        protected 넌냨(PublicApi api, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(api, symbolType, createStream) { }
+        protected OrderKeepingMarketClient(PublicApi api, SymbolType symbolType, Func<ClientSettings, ApiClient> createStream) : base(api, symbolType, createStream) { }
 
         /// <summary>A vendor over its own client (CryptoComSpotVendor): the client's pushes are this vendor's quotes, trades and book.</summary>
-        protected 넌냨(냶.CryptoComSpotClient client) : base(client.Api, SymbolType.Crypto, null)
+        protected OrderKeepingMarketClient(냶.CryptoComSpotClient client) : base(client.Api, SymbolType.Crypto, null)
         {
             connection = client;
             Hook(client);
@@ -129,17 +129,17 @@ namespace 넌
 
         internal virtual bool 낿(string symbolId) => GetSymbol(symbolId) != null;
 
-        internal virtual 냶.냶넌 낒(string symbolId) => GetSymbol(symbolId);
+        internal virtual 냶.ITradingInstrument 낒(string symbolId) => GetSymbol(symbolId);
 
         internal override bool ContainsSymbol(string symbolId) => 낿(symbolId);
 
         protected MessageAsset 낭(string currency) => new MessageAsset { Id = currency, Name = currency };
 
-        protected virtual MessageOpenOrder 낿(냶.냶낭 order) => new MessageOpenOrder(order.SymbolId)
+        protected virtual MessageOpenOrder 낿(냶.ITradingOrder order) => new MessageOpenOrder(order.SymbolId)
         {
             OrderId = order.Id,
             AccountId = a.o.넊(),
-            Side = 넌낫.낿(order.Side),
+            Side = TradingConverters.낿(order.Side),
             OrderTypeId = order.Type?.ToApiString(),
             Price = order.Price,
             TotalQuantity = order.Quantity,
@@ -150,7 +150,7 @@ namespace 넌
             LastUpdateTime = order.UpdateTimeUTC,
         };
 
-        internal void 낒(냶.냶낭 order)
+        internal void 낒(냶.ITradingOrder order)
         {
             var message = 낿(order);
             bool open = message.Status == OrderStatus.Opened || message.Status == OrderStatus.PartiallyFilled;
@@ -186,17 +186,17 @@ namespace 넌
     }
 
     /// <summary>A position (user.positions, private/get-positions): the part's CryptoComPosition; 낿 is its change test.</summary>
-    internal class 넌냛 : CryptoComPosition
+    internal class ExchangePosition : CryptoComPosition
     {
-        internal bool 낿(넌냛 other) => HasSameState(other);
+        internal bool 낿(ExchangePosition other) => HasSameState(other);
     }
 
     /// <summary>An order to create: the part's CreateOrderRequest under the trading vendor's factory names.</summary>
-    internal class 넌냒
+    internal class NewOrderRequest
     {
         internal readonly CreateOrderRequest Request;
 
-        private 넌냒(CreateOrderRequest request) => Request = request;
+        private NewOrderRequest(CreateOrderRequest request) => Request = request;
 
         public string ClientOrderId
         {
@@ -204,26 +204,26 @@ namespace 넌
             set => Request.ClientOrderId = value;
         }
 
-        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double quantity) => new(CreateOrderRequest.Create(symbol, side, quantity));
+        internal static NewOrderRequest 낿(냶.ITradingInstrument symbol, CryptoComSide side, double quantity) => new(CreateOrderRequest.Create(symbol, side, quantity));
 
-        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double price, double quantity, CryptoComTimeInForce timeInForce, bool postOnly) =>
+        internal static NewOrderRequest 낿(냶.ITradingInstrument symbol, CryptoComSide side, double price, double quantity, CryptoComTimeInForce timeInForce, bool postOnly) =>
             new(CreateOrderRequest.Create(symbol, side, price, quantity, timeInForce, postOnly));
 
-        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double triggerPrice, double quantity, bool triggerAbove) =>
+        internal static NewOrderRequest 낿(냶.ITradingInstrument symbol, CryptoComSide side, double triggerPrice, double quantity, bool triggerAbove) =>
             new(CreateOrderRequest.Create(symbol, side, triggerPrice, quantity, triggerAbove));
 
-        internal static 넌냒 낿(냶.냶넌 symbol, CryptoComSide side, double price, double triggerPrice, double quantity, bool triggerAbove) =>
+        internal static NewOrderRequest 낿(냶.ITradingInstrument symbol, CryptoComSide side, double price, double triggerPrice, double quantity, bool triggerAbove) =>
             new(CreateOrderRequest.Create(symbol, side, price, triggerPrice, quantity, triggerAbove));
     }
 
     /// <summary>An order to cancel (private/cancel-order): the part's CryptoComOrderIdParameters.</summary>
-    internal class 넌넊 : CryptoComVendor.API.Requests.CryptoComOrderIdParameters
+    internal class CancelOrderParameters : CryptoComVendor.API.Requests.CryptoComOrderIdParameters
     {
-        public 넌넊(long orderId) : base(orderId) { }
+        public CancelOrderParameters(long orderId) : base(orderId) { }
     }
 
     /// <summary>A position to close at the market (private/close-position): only its instrument.</summary>
-    internal class 넌냃
+    internal class ClosePositionRequest
     {
         [Newtonsoft.Json.JsonProperty("instrument_name")]
         public string SymbolId { get; private set; }
@@ -231,11 +231,11 @@ namespace 넌
         [Newtonsoft.Json.JsonProperty("type")]
         public CryptoComOrderType Type { get; private set; }
 
-        internal static 넌냃 낿(냶.냶넌 symbol) => new 넌냃 { SymbolId = symbol.Id, Type = CryptoComOrderType.Market };
+        internal static ClosePositionRequest 낿(냶.ITradingInstrument symbol) => new ClosePositionRequest { SymbolId = symbol.Id, Type = CryptoComOrderType.Market };
     }
 
     /// <summary>The trading vendor's conversions under one name: the part's CryptoComConverters.</summary>
-    internal static class 넌낫
+    internal static class TradingConverters
     {
         internal static CryptoComSide 낿(Side side) => side.ToCryptoComSide();
         internal static Side 낿(CryptoComSide side) => side.ToTradingSide();

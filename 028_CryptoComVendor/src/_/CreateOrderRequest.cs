@@ -117,9 +117,9 @@ namespace 넌
 		/// <summary>
 		/// Only its Id is read here, as the instrument name.
 		/// </summary>
-		readonly 냶.냶넌 symbol;
+		readonly 냶.ITradingInstrument symbol;
 
-		private CreateOrderRequest(냶.냶넌 symbol)
+		private CreateOrderRequest(냶.ITradingInstrument symbol)
 		{
 			this.symbol = symbol;
 		}
@@ -129,7 +129,7 @@ namespace 넌
 		/// Market order: only side, type and quantity are set; price, notional, trigger price and
 		/// time in force stay null.
 		/// </summary>
-		internal static CreateOrderRequest Create(냶.냶넌 symbol, CryptoComSide side, double quantity)
+		internal static CreateOrderRequest Create(냶.ITradingInstrument symbol, CryptoComSide side, double quantity)
 		{
 			CreateOrderRequest request = new CreateOrderRequest(symbol)
 			{
@@ -142,7 +142,7 @@ namespace 넌
 		#endregion Market
 
 		#region Limit
-		internal static CreateOrderRequest Create(냶.냶넌 symbol, CryptoComSide side, double price, double quantity, CryptoComTimeInForce timeInForce, bool withExecInst = false)
+		internal static CreateOrderRequest Create(냶.ITradingInstrument symbol, CryptoComSide side, double price, double quantity, CryptoComTimeInForce timeInForce, bool withExecInst = false)
 		{
 			CreateOrderRequest request = new CreateOrderRequest(symbol)
 			{
@@ -168,7 +168,7 @@ namespace 넌
 		/// Stop order: no limit price, only a trigger price; the exchange type is chosen from the
 		/// side rather than passed in.
 		/// </summary>
-		internal static CreateOrderRequest Create(냶.냶넌 symbol, CryptoComSide side, double triggerPrice, double quantity, bool alternateTypeMapping = false)
+		internal static CreateOrderRequest Create(냶.ITradingInstrument symbol, CryptoComSide side, double triggerPrice, double quantity, bool alternateTypeMapping = false)
 		{
 			CreateOrderRequest request = new CreateOrderRequest(symbol)
 			{
@@ -212,7 +212,7 @@ namespace 넌
 		/// Stop-limit order: both the limit price and the trigger price are set; the type follows
 		/// the same side mapping as the stop order, with the limit variants.
 		/// </summary>
-		internal static CreateOrderRequest Create(냶.냶넌 symbol, CryptoComSide side, double price, double triggerPrice, double quantity, bool alternateTypeMapping = false)
+		internal static CreateOrderRequest Create(냶.ITradingInstrument symbol, CryptoComSide side, double price, double triggerPrice, double quantity, bool alternateTypeMapping = false)
 		{
 			CreateOrderRequest request = new CreateOrderRequest(symbol)
 			{

@@ -21,7 +21,7 @@ namespace 냶
         private readonly 냶낰 exchangeVendor;
         private IBalancesProvider balanceProvider;
         private SettingItemSelectorLocalized tradeMode;
-        private 냶넌? derivative;
+        private ITradingInstrument? derivative;
         private Symbol? symbol;
         
         public Symbol CurrentSymbol
@@ -36,7 +36,7 @@ namespace 냶
                     // together, because all later calculations read them.
                     this.derivative = this.exchangeVendor.GetDerivativeBySymbolId(value.Id);
                     this.BalanceProvider = this.exchangeVendor.GetBalancesProviderByDerivative(this.derivative);
-                    this.IsDerivativeSymbol = this.derivative is 냶낗;
+                    this.IsDerivativeSymbol = this.derivative is DerivativeSymbol;
                 }
                 else
                 {

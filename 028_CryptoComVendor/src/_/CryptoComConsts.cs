@@ -155,7 +155,7 @@ namespace 넌
         /// Active orders count as partially filled only once some quantity has executed. With a
         /// cumulative quantity of 0, they are still Opened.
         /// </summary>
-        internal static TradingPlatform.BusinessLayer.OrderStatus ToOrderStatus(this 냶.냶낭 order) => order.Status switch
+        internal static TradingPlatform.BusinessLayer.OrderStatus ToOrderStatus(this 냶.ITradingOrder order) => order.Status switch
         {
             CryptoComOrderStatus.New or CryptoComOrderStatus.Pending => TradingPlatform.BusinessLayer.OrderStatus.Opened,
 

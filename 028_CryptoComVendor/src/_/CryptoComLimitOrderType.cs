@@ -8,9 +8,9 @@ namespace 넌
 {
 	class CryptoComLimitOrderType : LimitOrderType
 	{
-		readonly 넌냹 vendor;
+		readonly IMarginTrading vendor;
 
-		public CryptoComLimitOrderType(넌냹 vendor, params TimeInForce[] allowedTimeInForce)
+		public CryptoComLimitOrderType(IMarginTrading vendor, params TimeInForce[] allowedTimeInForce)
 			: base(allowedTimeInForce)
 		{
 			this.vendor = vendor;

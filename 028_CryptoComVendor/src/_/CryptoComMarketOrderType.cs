@@ -9,9 +9,9 @@ namespace 넌
 {
 	class CryptoComMarketOrderType : MarketOrderType
 	{
-		readonly 넌냹 vendor;
+		readonly IMarginTrading vendor;
 
-		public CryptoComMarketOrderType(넌냹 vendor, params TimeInForce[] allowedTimeInForce)
+		public CryptoComMarketOrderType(IMarginTrading vendor, params TimeInForce[] allowedTimeInForce)
 			: base(allowedTimeInForce)
 		{
 			this.vendor = vendor;

@@ -7,13 +7,13 @@ using TradingPlatform.BusinessLayer.Integration;
 
 namespace 냶;
 
-internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMarginTrading) : 넌.넌냨(client), 넌.넌냹
+internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMarginTrading) : 넌.OrderKeepingMarketClient(client), 넌.IMarginTrading
 {
 	private readonly CryptoComSpotClient connection = client;
 
 	private bool marginTradingSupported = supportMarginTrading;
 
-	protected Dictionary<string, 냶넎> 냵냔 = new Dictionary<string, 냶넎>();
+	protected Dictionary<string, SpotPair> 냵냔 = new Dictionary<string, SpotPair>();
 
 	public bool SupportMarginTrading
 	{
@@ -51,14 +51,14 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 			// When login fails without a message, a fixed fallback text is reported.
 			return ConnectionResult.CreateFail(error ?? a.o.낒냶());
 		}
-		냶넎[] array = connection.낒(cancellationToken, out error);
+		SpotPair[] array = connection.낒(cancellationToken, out error);
 		if (!string.IsNullOrEmpty(error))
 		{
 			return ConnectionResult.CreateFail(error);
 		}
 		// Pairs are keyed by Id and a repeated Id overwrites the earlier entry. The dictionary is
 		// not cleared, so pairs from an earlier connect stay in it.
-		foreach (냶넎 symbol in array)
+		foreach (SpotPair symbol in array)
 		{
 			냵냔[symbol.Id] = symbol;
 		}
@@ -85,7 +85,7 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 	public override IList<MessageAsset> GetAssets(CancellationToken token)
 	{
 		// Each currency is listed once, even when it appears as base or quote in several pairs.
-		return (from currency in 냵냔.Values.SelectMany((냶넎 symbol) => new string[2] { symbol.BaseCurrency, symbol.FormattedQuoteCurrencyName }).Distinct()
+		return (from currency in 냵냔.Values.SelectMany((SpotPair symbol) => new string[2] { symbol.BaseCurrency, symbol.FormattedQuoteCurrencyName }).Distinct()
 			select CreateAsset(currency)).ToList();
 	}
 
@@ -107,7 +107,7 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 		// worked out, so the count uses the mapped period's ticks.
 		Period period = base.낿(historyAggregationTime.Period);
 		CancellationToken cancellationToken = requestParameters.CancellationToken;
-		if (!냵냔.TryGetValue(requestParameters.SymbolId, out 냶넎 symbol))
+		if (!냵냔.TryGetValue(requestParameters.SymbolId, out SpotPair symbol))
 		{
 			return list;
 		}
@@ -126,7 +126,7 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 			{
 				break;
 			}
-			넌.넌널[] array = connection.낿(symbol, 넌.넌낫.낿(period), toTime, num, cancellationToken, out var error);
+			넌.SpotCandle[] array = connection.낿(symbol, 넌.TradingConverters.낿(period), toTime, num, cancellationToken, out var error);
 			if (!string.IsNullOrEmpty(error))
 			{
 				// A history error is pushed as a refused deal ticket, and whatever bars were
@@ -142,7 +142,7 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 			DateTime earliest = toTime;
 			for (int i = 0; i < array.Length; i++)
 			{
-				넌.넌널 bar = array[i];
+				넌.SpotCandle bar = array[i];
 				if (bar.TimeUtc < requestParameters.FromTime)
 				{
 					flag = false;
@@ -178,27 +178,27 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 	public override void SubscribeSymbol(SubscribeQuotesParameters parameters)
 	{
 		// Requests for an unknown symbol id are ignored without reporting anything.
-		if (!냵냔.TryGetValue(parameters.SymbolId, out 냶넎 value))
+		if (!냵냔.TryGetValue(parameters.SymbolId, out SpotPair value))
 		{
 			return;
 		}
 		switch (parameters.SubscribeType)
 		{
 		case SubscribeQuoteType.Level1:
-			connection.낭((냶넌)value, false);
+			connection.낭((ITradingInstrument)value, false);
 			break;
 		case SubscribeQuoteType.Level2:
 			connection.넌(value, false);
 			break;
 		case SubscribeQuoteType.Ticks:
-			connection.낿((냶넌)value, false);
+			connection.낿((ITradingInstrument)value, false);
 			break;
 		}
 	}
 
 	public override void UnSubscribeSymbol(SubscribeQuotesParameters parameters)
 	{
-		if (!냵냔.TryGetValue(parameters.SymbolId, out 냶넎 value))
+		if (!냵냔.TryGetValue(parameters.SymbolId, out SpotPair value))
 		{
 			return;
 		}
@@ -216,7 +216,7 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 		}
 	}
 
-	protected virtual MessageSymbol 낿(냶넎 u)
+	protected virtual MessageSymbol 낿(SpotPair u)
 	{
 		// A QuantityDecimal of 3 gives 0.001, which is used as the minimum lot, the lot step and
 		// the notional step.
@@ -261,9 +261,9 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 		return 냵냔.ContainsKey(u);
 	}
 
-	internal override 냶넌 낒(string u)
+	internal override ITradingInstrument 낒(string u)
 	{
-		if (냵냔.TryGetValue(u, out 냶넎 value))
+		if (냵냔.TryGetValue(u, out SpotPair value))
 		{
 			return value;
 		}
@@ -276,7 +276,7 @@ internal class CryptoComSpotVendor(CryptoComSpotClient client, bool supportMargi
 		return 낭(currency);
 	}
 
-	private MessageSymbol CreateSymbol(냶넎 symbol)
+	private MessageSymbol CreateSymbol(SpotPair symbol)
 	{
 		return 낿(symbol);
 	}

@@ -8,9 +8,9 @@ namespace 넌
 {
 	class CryptoComStopLimitOrderType : StopLimitOrderType
 	{
-		readonly 넌냹 vendor;
+		readonly IMarginTrading vendor;
 
-		public CryptoComStopLimitOrderType(넌냹 vendor, params TimeInForce[] allowedTimeInForce)
+		public CryptoComStopLimitOrderType(IMarginTrading vendor, params TimeInForce[] allowedTimeInForce)
 			: base(allowedTimeInForce)
 		{
 			this.vendor = vendor;

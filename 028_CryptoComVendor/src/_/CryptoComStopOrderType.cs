@@ -9,9 +9,9 @@ namespace 넌
 {
 	class CryptoComStopOrderType : StopOrderType
 	{
-		readonly 넌냹 vendor;
+		readonly IMarginTrading vendor;
 
-		public CryptoComStopOrderType(넌냹 vendor, params TimeInForce[] allowedTimeInForce)
+		public CryptoComStopOrderType(IMarginTrading vendor, params TimeInForce[] allowedTimeInForce)
 			: base(allowedTimeInForce)
 		{
 			this.vendor = vendor;

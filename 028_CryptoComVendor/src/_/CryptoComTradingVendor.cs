@@ -14,13 +14,13 @@ namespace 냶
 
     class CryptoComTradingVendor : CryptoComTradingVendorBase, IBalancesProvider
     {
-        private 냶납 account;
+        private ExchangeAccountBalance account;
 
         private readonly IDictionary<string, double> lastAvailableBalances;
         private readonly CryptoComExchangeClient client;
         private readonly Timer refreshTimer;
         private readonly CrossRateCache crossRateCache;
-        private readonly System.Collections.Generic.IDictionary<string, 넌.넌냛> openPositions;
+        private readonly System.Collections.Generic.IDictionary<string, 넌.ExchangePosition> openPositions;
         private Action balanceChanged;
 
         public CryptoComTradingVendor(CryptoComExchangeClient client)
@@ -30,7 +30,7 @@ namespace 냶
             refreshTimer = new Timer(OnTimerTick);
             crossRateCache = new CrossRateCache();
             lastAvailableBalances = new Dictionary<string, double>();
-            openPositions = new System.Collections.Generic.Dictionary<string, 넌.넌냛>();
+            openPositions = new System.Collections.Generic.Dictionary<string, 넌.ExchangePosition>();
         }
 
         public override ConnectionResult Connect(ConnectRequestParameters connectRequestParameters)
@@ -69,7 +69,7 @@ namespace 냶
             foreach (var order in orders)
             {
                 // Orders are keyed by Id, so a repeated Id keeps the last one loaded.
-                낦낞[order.Id] = 낿((냶낭)order);
+                낦낞[order.Id] = 낿((ITradingOrder)order);
             }
 
             var positions = client.넌(token, out error);
@@ -96,10 +96,10 @@ namespace 냶
 
         public override void OnConnected(CancellationToken token)
         {
-            client.낿(new Action<냶납>(OnAccountUpdated));
-            client.낿(new Action<냶낙>(OnOrderUpdated));
-            client.낿(new Action<냶냂>(OnTradeReceived));
-            client.낿(new Action<넌.넌냛>(OnPositionUpdated));
+            client.낿(new Action<ExchangeAccountBalance>(OnAccountUpdated));
+            client.낿(new Action<ExchangeOrder>(OnOrderUpdated));
+            client.낿(new Action<ExchangeTrade>(OnTradeReceived));
+            client.낿(new Action<넌.ExchangePosition>(OnPositionUpdated));
 
             // Cross rates are refreshed at once and then every 5 seconds until Disconnect stops
             // the timer.
@@ -115,10 +115,10 @@ namespace 냶
             {
                 // Removing handlers built from the same methods relies on delegate equality by
                 // target and method.
-                client.낒(new Action<냶납>(OnAccountUpdated));
-                client.낒(new Action<냶낙>(OnOrderUpdated));
-                client.낒(new Action<냶냂>(OnTradeReceived));
-                client.낒(new Action<넌.넌냛>(OnPositionUpdated));
+                client.낒(new Action<ExchangeAccountBalance>(OnAccountUpdated));
+                client.낒(new Action<ExchangeOrder>(OnOrderUpdated));
+                client.낒(new Action<ExchangeTrade>(OnTradeReceived));
+                client.낒(new Action<넌.ExchangePosition>(OnPositionUpdated));
             }
             base.Disconnect();
         }
@@ -201,29 +201,29 @@ namespace 냶
                 return result;
             }
 
-            넌.넌냒 request;
+            넌.NewOrderRequest request;
             string orderTypeId = parameters.OrderTypeId;
 
             if (orderTypeId == a.o.낙())
             {
-                request = 넌.넌냒.낿(symbol, 넌.넌낫.낿(parameters.Side), parameters.Quantity);
+                request = 넌.NewOrderRequest.낿(symbol, 넌.TradingConverters.낿(parameters.Side), parameters.Quantity);
             }
             else if (orderTypeId == a.o.낗())
             {
                 var postOnly = parameters.AdditionalParameters.GetVisibleValue<bool>(a.o.냺());
-                request = 넌.넌냒.낿(symbol, 넌.넌낫.낿(parameters.Side), parameters.Price, parameters.Quantity, 넌.넌낫.낿(parameters.TimeInForce), postOnly);
+                request = 넌.NewOrderRequest.낿(symbol, 넌.TradingConverters.낿(parameters.Side), parameters.Price, parameters.Quantity, 넌.TradingConverters.낿(parameters.TimeInForce), postOnly);
             }
             else if (orderTypeId == a.o.냕())
             {
                 // The trigger direction depends on the trigger price compared with the symbol's
                 // last price. If the trigger equals the last price, it counts as not above.
                 var triggerAbove = parameters.TriggerPrice > parameters.Symbol.Last;
-                request = 넌.넌냒.낿(symbol, 넌.넌낫.낿(parameters.Side), parameters.TriggerPrice, parameters.Quantity, triggerAbove);
+                request = 넌.NewOrderRequest.낿(symbol, 넌.TradingConverters.낿(parameters.Side), parameters.TriggerPrice, parameters.Quantity, triggerAbove);
             }
             else if (orderTypeId == a.o.냀())
             {
                 var triggerAbove = parameters.TriggerPrice > parameters.Symbol.Last;
-                request = 넌.넌냒.낿(symbol, 넌.넌낫.낿(parameters.Side), parameters.Price, parameters.TriggerPrice, parameters.Quantity, triggerAbove);
+                request = 넌.NewOrderRequest.낿(symbol, 넌.TradingConverters.낿(parameters.Side), parameters.Price, parameters.TriggerPrice, parameters.Quantity, triggerAbove);
             }
             else
             {
@@ -258,7 +258,7 @@ namespace 냶
                 return result;
             }
 
-            var response = client.낿(new 넌.넌넊(orderId), parameters.CancellationToken);
+            var response = client.낿(new 넌.CancelOrderParameters(orderId), parameters.CancellationToken);
 
             if (!response.IsSuccess)
             {
@@ -279,7 +279,7 @@ namespace 냶
 
             // Closing sends a request built only from the symbol, so the position id is not part
             // of it.
-            var request = 넌.넌냃.낿(symbol);
+            var request = 넌.ClosePositionRequest.낿(symbol);
             var response = client.낿(request, parameters.CancellationToken);
 
             if (!response.IsSuccess)
@@ -297,8 +297,8 @@ namespace 냶
         public override System.Collections.Generic.IList<MessageTrade> 낿(TradesHistoryRequestParameters parameters, float progressFrom, float progressTo)
         {
             var trades = new List<MessageTrade>();
-            long from = 넌.넌낫.낿(parameters.From);
-            long to = 넌.넌낫.낿(parameters.To);
+            long from = 넌.TradingConverters.낿(parameters.From);
+            long to = 넌.TradingConverters.낿(parameters.To);
             long end = to;
             const int pageSize = 100;
 
@@ -354,8 +354,8 @@ namespace 냶
         public override System.Collections.Generic.IList<MessageOrderHistory> 낿(OrdersHistoryRequestParameters parameters, float progressFrom, float progressTo)
         {
             var orders = new List<MessageOrderHistory>();
-            long from = 넌.넌낫.낿(parameters.From);
-            long to = 넌.넌낫.낿(parameters.To);
+            long from = 넌.TradingConverters.낿(parameters.From);
+            long to = 넌.TradingConverters.낿(parameters.To);
             long end = to;
             const int pageSize = 100;
 
@@ -376,7 +376,7 @@ namespace 냶
 
                 foreach (var order in page)
                 {
-                    orders.Add(new MessageOrderHistory(낿((냶낭)order)));
+                    orders.Add(new MessageOrderHistory(낿((ITradingOrder)order)));
                 }
 
                 if (page.Length == pageSize)
@@ -397,7 +397,7 @@ namespace 냶
             return orders;
         }
 
-        private void OnAccountUpdated(냶납 updatedAccount)
+        private void OnAccountUpdated(ExchangeAccountBalance updatedAccount)
         {
             account = updatedAccount;
 
@@ -419,17 +419,17 @@ namespace 냶
             }
         }
 
-        private void OnTradeReceived(냶냂 trade)
+        private void OnTradeReceived(ExchangeTrade trade)
         {
             PushMessage(낿((냶냶)trade));
         }
 
-        private void OnOrderUpdated(냶낙 order)
+        private void OnOrderUpdated(ExchangeOrder order)
         {
-            ((넌.넌냨)this).낒((냶낭)order);
+            ((넌.OrderKeepingMarketClient)this).낒((ITradingOrder)order);
         }
 
-        private void OnPositionUpdated(넌.넌냛 position)
+        private void OnPositionUpdated(넌.ExchangePosition position)
         {
             // Basket positions are ignored and never enter the open position cache.
             if (position.IsBasket)
@@ -462,7 +462,7 @@ namespace 냶
             RefreshCrossRates();
         }
 
-        private MessageCryptoAssetBalances CreateBalanceMessage(냶납 balanceAccount)
+        private MessageCryptoAssetBalances CreateBalanceMessage(ExchangeAccountBalance balanceAccount)
         {
             var message = new MessageCryptoAssetBalances
             {
@@ -484,11 +484,11 @@ namespace 냶
             return message;
         }
 
-        protected override MessageOpenOrder 낿(냶낭 order)
+        protected override MessageOpenOrder 낿(ITradingOrder order)
         {
             var message = base.낿(order);
 
-            if (order is 냶낙 exchangeOrder)
+            if (order is ExchangeOrder exchangeOrder)
             {
                 string orderTypeId = message.OrderTypeId;
 
@@ -506,7 +506,7 @@ namespace 냶
             return message;
         }
 
-        private MessageOpenPosition CreateOpenPositionMessage(넌.넌냛 position)
+        private MessageOpenPosition CreateOpenPositionMessage(넌.ExchangePosition position)
         {
             double openPrice = 0;
 
@@ -522,7 +522,7 @@ namespace 냶
             var message = new MessageOpenPosition(position.SymbolId)
             {
                 AccountId = a.o.넊(),
-                Side = 넌.넌낫.낿(position.Side),
+                Side = 넌.TradingConverters.낿(position.Side),
                 Quantity = position.Quantity == null ? 0 : Math.Abs(position.Quantity.Value),
                 OpenPrice = openPrice,
                 LiquidationPrice = position.LiquidationPrice ?? 0,
@@ -541,7 +541,7 @@ namespace 냶
             return message;
         }
 
-        private void ProcessPosition(넌.넌냛 position, bool notify = true)
+        private void ProcessPosition(넌.ExchangePosition position, bool notify = true)
         {
         }
 
@@ -610,7 +610,7 @@ namespace 냶
             return lastAvailableBalances.TryGetValue(currency, out available);
         }
 
-        private MessageOpenPosition ToOpenPositionMessage(넌.넌냛 position)
+        private MessageOpenPosition ToOpenPositionMessage(넌.ExchangePosition position)
         {
             return CreateOpenPositionMessage(position);
         }

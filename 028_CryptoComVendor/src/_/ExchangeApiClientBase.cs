@@ -114,9 +114,9 @@ namespace 넌
             request.Sig = 넌넀.낿(secret, payload);
             return this.SendRequest(request, cancellationToken);
         }
-        internal virtual void SubscribeTrades(냶넌 instrument, bool internalRequest = false) => this.Subscribe(instrument, 넌냏.낽넅, internalRequest);
-        internal virtual void SubscribeTicker(냶넌 instrument, bool internalRequest = false) => this.Subscribe(instrument, 넌냏.낽냅, internalRequest);
-        internal virtual void SubscribeQuotes(냶넌 instrument, bool internalRequest = false)
+        internal virtual void SubscribeTrades(ITradingInstrument instrument, bool internalRequest = false) => this.Subscribe(instrument, 넌냏.낽넅, internalRequest);
+        internal virtual void SubscribeTicker(ITradingInstrument instrument, bool internalRequest = false) => this.Subscribe(instrument, 넌냏.낽냅, internalRequest);
+        internal virtual void SubscribeQuotes(ITradingInstrument instrument, bool internalRequest = false)
         {
             // Quotes come from the book data, so while a full book subscription exists only the
             // quote flag changes and no new channel is sent. Without a full book, the dedicated
@@ -131,7 +131,7 @@ namespace 넌
             else
                 subscription.낒(넌냏.낽냑);
         }
-        internal virtual void SubscribeOrderBook(냶넌 instrument, bool internalRequest = false)
+        internal virtual void SubscribeOrderBook(ITradingInstrument instrument, bool internalRequest = false)
         {
             // Before the full book starts, the dedicated quote channel is dropped on the socket
             // but the quote flag is kept. Quotes are then raised from the full book updates in
@@ -143,9 +143,9 @@ namespace 넌
                 });
             this.Subscribe(instrument, 넌냏.낽낞, internalRequest);
         }
-        internal virtual void UnsubscribeTrades(냶넌 instrument, bool internalRequest = false) => this.Unsubscribe(instrument, 넌냏.낽넅, internalRequest);
-        internal virtual void UnsubscribeTicker(냶넌 instrument, bool internalRequest = false) => this.Unsubscribe(instrument, 넌냏.낽냅, internalRequest);
-        internal virtual void UnsubscribeQuotes(냶넌 instrument, bool internalRequest = false)
+        internal virtual void UnsubscribeTrades(ITradingInstrument instrument, bool internalRequest = false) => this.Unsubscribe(instrument, 넌냏.낽넅, internalRequest);
+        internal virtual void UnsubscribeTicker(ITradingInstrument instrument, bool internalRequest = false) => this.Unsubscribe(instrument, 넌냏.낽냅, internalRequest);
+        internal virtual void UnsubscribeQuotes(ITradingInstrument instrument, bool internalRequest = false)
         {
             if (!this.subscriptions.TryGetValue(instrument.Id, out 넌낳 subscription) || !subscription.HasFullOrderBookSubscription)
             {
@@ -157,7 +157,7 @@ namespace 넌
             else
                 subscription.넌(넌냏.낽냑);
         }
-        internal virtual void UnsubscribeOrderBook(냶넌 instrument, bool internalRequest = false)
+        internal virtual void UnsubscribeOrderBook(ITradingInstrument instrument, bool internalRequest = false)
         {
             // Re-subscribes the dedicated quote channel before the full book goes away, so a quote
             // subscriber keeps receiving data.
@@ -168,7 +168,7 @@ namespace 넌
                 });
             this.Unsubscribe(instrument, 넌냏.낽낞, internalRequest);
         }
-        protected void Subscribe(냶넌 instrument, 넌냏 type, bool internalRequest)
+        protected void Subscribe(ITradingInstrument instrument, 넌냏 type, bool internalRequest)
         {
             넌낳 subscription;
             lock (this.subscriptions)
@@ -192,7 +192,7 @@ namespace 넌
                 Channels = new List<string> { this.GetChannelName(instrument, type) }
             });
         }
-        protected void Unsubscribe(냶넌 instrument, 넌냏 type, bool internalRequest)
+        protected void Unsubscribe(ITradingInstrument instrument, 넌냏 type, bool internalRequest)
         {
             lock (this.subscriptions)
             {
@@ -219,7 +219,7 @@ namespace 넌
         }
         protected virtual void OnSubscriptionAdded(넌낳 subscription) => this.SubscribeTicker(subscription.Symbol, true);
         protected virtual void OnSubscriptionRemoved(넌낳 subscription) => this.UnsubscribeTicker(subscription.Symbol, true);
-        protected virtual string GetChannelName(냶넌 instrument, 넌냏 type) => type == 넌냏.낽넅 ? $"{a.o.냪()}{instrument.Id}" : type == 넌냏.낽냑 ? $"{a.o.냟()}{instrument.Id}{a.o.넑()}" : type == 넌냏.낽냅 ? $"{a.o.낵()}{instrument.Id}" : type == 넌냏.낽낞 ? $"{a.o.냟()}{instrument.Id}{a.o.났()}" : throw new ArgumentException($"{a.o.낡()}{type}");
+        protected virtual string GetChannelName(ITradingInstrument instrument, 넌냏 type) => type == 넌냏.낽넅 ? $"{a.o.냪()}{instrument.Id}" : type == 넌냏.낽냑 ? $"{a.o.냟()}{instrument.Id}{a.o.넑()}" : type == 넌냏.낽냅 ? $"{a.o.낵()}{instrument.Id}" : type == 넌냏.낽낞 ? $"{a.o.냟()}{instrument.Id}{a.o.났()}" : throw new ArgumentException($"{a.o.낡()}{type}");
         protected 냶냀<T> SendRequest<T>(냶낿 request, CancellationToken cancellationToken)
         {
             var response = this.SendRequest(request, cancellationToken);

@@ -5,7 +5,7 @@ namespace 냶
 	/// <summary>
 	/// Instrument description as returned by the exchange; its name also serves as the Id.
 	/// </summary>
-	class Instrument : 넌.넌냢, 냶넌
+	class Instrument : 넌.InstrumentBase, ITradingInstrument
 	{
 		/// <summary>
 		/// USD_EOS
