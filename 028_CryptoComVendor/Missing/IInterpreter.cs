@@ -58,7 +58,7 @@ namespace CryptoComVendor.Protocol.V2
         ExchangeClient GetClient(ExchangeSymbol symbol);
         ExchangeSymbol GetExchangeSymbol(string symbol);
 
-        /// <summary>The balance calculator's names (as 냶낰): a symbol's exchange symbol and the client keeping its balances.</summary>
+        /// <summary>The balance calculator's names (as IExchangeVendor): a symbol's exchange symbol and the client keeping its balances.</summary>
         냶.ITradingInstrument GetDerivativeBySymbolId(string symbolId) => GetExchangeSymbol(symbolId);
         냶.IBalancesProvider GetBalancesProviderByDerivative(냶.ITradingInstrument symbol) => symbol is ExchangeSymbol s ? GetClient(s) as 냶.IBalancesProvider : null;
     }

@@ -215,7 +215,7 @@ namespace CryptoComVendor.Integration.Connectors
 
         protected override MessageOpenOrder 낿(OrderItemBase order) => GetMessageOpenOrder(order);
 
-        protected MessageTrade GetMessageTrade(냶냶 trade) => 낿(trade);
+        protected MessageTrade GetMessageTrade(ICryptoComTrade trade) => 낿(trade);
 
         void IOrderUpdatesHandler.HandleOrderUpdate(OrderItemBase order) => 낒(order);
 

@@ -86,7 +86,7 @@ namespace 냶
             base.Disconnect();
         }
 
-        protected virtual MessageTrade 낿(냶냶 trade) => new MessageTrade(trade.SymbolId)
+        protected virtual MessageTrade 낿(ICryptoComTrade trade) => new MessageTrade(trade.SymbolId)
         {
             TradeId = trade.Id,
             OrderId = trade.OrderId,

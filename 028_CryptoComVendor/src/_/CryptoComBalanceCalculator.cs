@@ -18,7 +18,7 @@ namespace 냶
     /// </summary>
     internal sealed class CryptoComBalanceCalculator : CryptoBalanceCalculator
     {
-        private readonly 냶낰 exchangeVendor;
+        private readonly IExchangeVendor exchangeVendor;
         private IBalancesProvider balanceProvider;
         private SettingItemSelectorLocalized tradeMode;
         private ITradingInstrument? derivative;
@@ -87,7 +87,7 @@ namespace 냶
             }
         }
         
-        public CryptoComBalanceCalculator(냶낰 exchangeVendor) => this.exchangeVendor = exchangeVendor;
+        public CryptoComBalanceCalculator(IExchangeVendor exchangeVendor) => this.exchangeVendor = exchangeVendor;
 
         protected override void PopulateAction(SettingItem[]? orderSettings, OrderRequestParameters requestParameters)
         {

@@ -322,7 +322,7 @@ namespace 냶
 
                 foreach (var trade in page)
                 {
-                    trades.Add(낿((냶냶)trade));
+                    trades.Add(낿((ICryptoComTrade)trade));
                 }
 
                 // A full page means more records may remain, so the next request ends at the time
@@ -421,7 +421,7 @@ namespace 냶
 
         private void OnTradeReceived(ExchangeTrade trade)
         {
-            PushMessage(낿((냶냶)trade));
+            PushMessage(낿((ICryptoComTrade)trade));
         }
 
         private void OnOrderUpdated(ExchangeOrder order)
@@ -532,7 +532,7 @@ namespace 냶
             return message;
         }
 
-        protected override MessageTrade 낿(냶냶 trade)
+        protected override MessageTrade 낿(ICryptoComTrade trade)
         {
             var message = base.낿(trade);
 

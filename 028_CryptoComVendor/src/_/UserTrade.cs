@@ -7,7 +7,7 @@ namespace 냶
 	/// <summary>
 	/// One executed trade of the user, filled from the exchange trade list.
 	/// </summary>
-	internal class UserTrade : 냶냶
+	internal class UserTrade : ICryptoComTrade
 	{
 		/// <summary>
 		/// "create_time": 1588808264150
