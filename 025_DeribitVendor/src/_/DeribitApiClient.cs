@@ -20,17 +20,17 @@ namespace 냎
         /// login request.
         /// </summary>
         private readonly string apiSecret = DeribitLoginSigner.낒(secret);
-        private 냎남 session;
+        private DeribitAuth session;
         private readonly Stopwatch pingStopwatch = new();
 
-        public event Action<냎낕> 났냱;
-        public event Action<냎낢> 났냠;
+        public event Action<DeribitTicker> 났냱;
+        public event Action<DeribitTrade> 났냠;
 
         /// <summary>
         /// Connect succeeds only if the base connect succeeds with no error and the signed login
         /// then succeeds; a login error stops it even when the base connect returned true.
         /// </summary>
-        internal override bool 낿(CancellationToken cancellationToken, out 냎냼 error)
+        internal override bool 낿(CancellationToken cancellationToken, out DeribitError error)
         {
             var result = base.낿(cancellationToken, out error);
             if (error != null || !result)
@@ -64,14 +64,14 @@ namespace 냎
             switch (key)
             {
                 case 냎낣.냎낞:
-                    var ticker = token.ToObject<냎낕>();
+                    var ticker = token.ToObject<DeribitTicker>();
                     // Copying the event to a local before invoking avoids a race with a handler
                     // being removed between the null check and the call.
                     var tickerHandler = 났냱;
                     tickerHandler?.Invoke(ticker);
                     break;
                 case 냎낣.냎낮:
-                    var trade = token.ToObject<냎낢>();
+                    var trade = token.ToObject<DeribitTrade>();
                     var tradeHandler = 났냠;
                     tradeHandler?.Invoke(trade);
                     break;
@@ -85,15 +85,15 @@ namespace 냎
         /// Replies are deserialized by request method so each caller gets its own typed result;
         /// methods not listed here fall through to the base parser.
         /// </summary>
-        protected override void 낿(DeribitPendingRequest<냎냮> message, JContainer data)
+        protected override void 낿(DeribitPendingRequest<DeribitResponse> message, JContainer data)
         {
             switch (message.Method)
             {
                 case 냎낣.냎낒낿:
-                    message.Response = data.ToObject<DeribitRpcResult<냎냔>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitAccountSummary>>();
                     break;
                 case 냎낣.냎낒낒:
-                    message.Response = data.ToObject<DeribitRpcResult<냎냚[]>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitOrder[]>>();
                     break;
                 case 냎낣.냎낒낭:
                     // The stopwatch is started in the send override for this same method, so the
@@ -105,22 +105,22 @@ namespace 냎
                         this.PingTime = this.pingStopwatch.Elapsed;
                     }
 
-                    message.Response = data.ToObject<DeribitRpcResult<냎넁[]>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitPosition[]>>();
                     break;
                 case 냎낣.냎낒냶:
-                    message.Response = data.ToObject<DeribitRpcResult<냎남>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitAuth>>();
                     break;
                 case 냎낣.냎낒냎:
-                    message.Response = data.ToObject<DeribitRpcResult<냎낶>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitTradeHistory>>();
                     break;
                 case 냎낣.냎낒낰:
-                    message.Response = data.ToObject<DeribitRpcResult<DeribitPage<냎낚>>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitPage<DeribitDeposit>>>();
                     break;
                 case 냎낣.냎낒넌:
                     message.Response = data.ToObject<DeribitRpcResult<DeribitPage<DeribitTransfer>>>();
                     break;
                 case 냎낣.냎낒낣:
-                    message.Response = data.ToObject<DeribitRpcResult<DeribitPage<냎낾>>>();
+                    message.Response = data.ToObject<DeribitRpcResult<DeribitPage<DeribitWithdrawal>>>();
                     break;
                 default:
                     base.낿(message, data);
@@ -132,7 +132,7 @@ namespace 냎
         /// Sending this method restarts the ping clock and returns without calling the base send,
         /// so this override does not pass it on to the base.
         /// </summary>
-        protected override void 낿(냎냧 patient)
+        protected override void 낿(DeribitRequest patient)
         {
             if (patient.Method == 냎낣.냎낒낭)
             {
@@ -143,9 +143,9 @@ namespace 냎
             base.낿(patient);
         }
 
-        internal 냎냔 낿(CancellationToken cancellationToken, 냎냻 currency, bool extended, out 냎냼 error)
+        internal DeribitAccountSummary 낿(CancellationToken cancellationToken, CurrencyType currency, bool extended, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒낿,
                 Params = new Dictionary<string, object>
@@ -154,15 +154,15 @@ namespace 냎
                     [냎낣.냎낒냯] = extended
                 }
             };
-            var result = this.낿<냎냔>(request, cancellationToken, out error);
+            var result = this.낿<DeribitAccountSummary>(request, cancellationToken, out error);
             // A null reply or null Result both yield null; callers tell failure apart through
             // error.
             return result?.Result != null ? result.Result : null;
         }
 
-        internal 냎냚[] 낿(CancellationToken cancellationToken, 냎냻 currency, out 냎냼 error)
+        internal DeribitOrder[] 낿(CancellationToken cancellationToken, CurrencyType currency, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒낒,
                 Params = new Dictionary<string, object>
@@ -170,13 +170,13 @@ namespace 냎
                     [냎낣.냎넁] = currency.GetEnumMember()
                 }
             };
-            var result = this.낿<냎냚[]>(request, cancellationToken, out error);
+            var result = this.낿<DeribitOrder[]>(request, cancellationToken, out error);
             return result?.Result != null ? result.Result : null;
         }
 
-        internal 냎넁[] 낒(CancellationToken cancellationToken, 냎냻 currency, out 냎냼 error)
+        internal DeribitPosition[] 낒(CancellationToken cancellationToken, CurrencyType currency, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒낭,
                 Params = new Dictionary<string, object>
@@ -184,7 +184,7 @@ namespace 냎
                     [냎낣.냎넁] = currency.GetEnumMember()
                 }
             };
-            var result = this.낿<냎넁[]>(request, cancellationToken, out error);
+            var result = this.낿<DeribitPosition[]>(request, cancellationToken, out error);
             return result?.Result != null ? result.Result : null;
         }
 
@@ -192,9 +192,9 @@ namespace 냎
         /// fromDate and toDate are passed as long values exactly as given, with no unit conversion
         /// here.
         /// </summary>
-        internal 냎낶 낿(CancellationToken cancellationToken, string symbol, long fromDate, long toDate, int count, bool includeOld, 냎냐 sorting, out 냎냼 error)
+        internal DeribitTradeHistory 낿(CancellationToken cancellationToken, string symbol, long fromDate, long toDate, int count, bool includeOld, DeribitSorting sorting, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒냎,
                 Params = new Dictionary<string, object>
@@ -207,13 +207,13 @@ namespace 냎
                     [냎낣.냎낲] = sorting.GetEnumMember()
                 }
             };
-            var result = this.낿<냎낶>(request, cancellationToken, out error);
+            var result = this.낿<DeribitTradeHistory>(request, cancellationToken, out error);
             return result?.Result != null ? result.Result : null;
         }
 
-        internal 냎낚[] 낿(CancellationToken cancellationToken, 냎냻 currency, int count, int offset, out 냎냼 error)
+        internal DeribitDeposit[] 낿(CancellationToken cancellationToken, CurrencyType currency, int count, int offset, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒낰,
                 Params = new Dictionary<string, object>
@@ -223,15 +223,15 @@ namespace 냎
                     [냎낣.냎낒냬] = offset
                 }
             };
-            var result = this.낿<DeribitPage<냎낚>>(request, cancellationToken, out error);
+            var result = this.낿<DeribitPage<DeribitDeposit>>(request, cancellationToken, out error);
             // Paged history methods unwrap the page and return only its Data array, so paging
             // fields in the reply are dropped.
             return result?.Result != null ? result.Result.Data : null;
         }
 
-        internal DeribitTransfer[] 낒(CancellationToken cancellationToken, 냎냻 currency, int count, int offset, out 냎냼 error)
+        internal DeribitTransfer[] 낒(CancellationToken cancellationToken, CurrencyType currency, int count, int offset, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒넌,
                 Params = new Dictionary<string, object>
@@ -245,9 +245,9 @@ namespace 냎
             return result?.Result != null ? result.Result.Data : null;
         }
 
-        internal 냎낾[] 낭(CancellationToken cancellationToken, 냎냻 currency, int count, int offset, out 냎냼 error)
+        internal DeribitWithdrawal[] 낭(CancellationToken cancellationToken, CurrencyType currency, int count, int offset, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒낣,
                 Params = new Dictionary<string, object>
@@ -257,7 +257,7 @@ namespace 냎
                     [냎낣.냎낒냬] = offset
                 }
             };
-            var result = this.낿<DeribitPage<냎낾>>(request, cancellationToken, out error);
+            var result = this.낿<DeribitPage<DeribitWithdrawal>>(request, cancellationToken, out error);
             return result?.Result != null ? result.Result.Data : null;
         }
 
@@ -265,10 +265,10 @@ namespace 냎
         /// Side picks the request method, buy or sell; every other field is shared.
         /// </summary>
         internal bool 낿(CancellationToken cancellationToken, string instrumentName, double amount, DeribitSide side, DeribitOrderType orderType, DeribitTimeInForce timeInForce, double price, double triggerPrice, bool postOnly,
-            bool reduceOnly, DeribitTriggerType trigger, string label, out 냎냼 error)
+            bool reduceOnly, DeribitTriggerType trigger, string label, out DeribitError error)
         {
             var method = side == DeribitSide.Buy ? 냎낣.냎냽 : 냎낣.냎낝;
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = method,
                 Params = new Dictionary<string, object>
@@ -302,9 +302,9 @@ namespace 냎
         /// Edit sends only the order id, amount and flags plus any non-NaN prices; type, side and
         /// time in force are not part of the request.
         /// </summary>
-        internal bool 낿(CancellationToken cancellationToken, string orderId, double amount, double price, double triggerPrice, bool postOnly, bool reduceOnly, out 냎냼 error)
+        internal bool 낿(CancellationToken cancellationToken, string orderId, double amount, double price, double triggerPrice, bool postOnly, bool reduceOnly, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낹,
                 Params = new Dictionary<string, object>
@@ -330,9 +330,9 @@ namespace 냎
             return error == null && result != null;
         }
 
-        internal bool 낿(CancellationToken cancellationToken, string orderId, out 냎냼 error)
+        internal bool 낿(CancellationToken cancellationToken, string orderId, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낥,
                 Params = new Dictionary<string, object>
@@ -348,12 +348,12 @@ namespace 냎
         /// <summary>
         /// Market close passes NaN so ClosePosition sends no price field.
         /// </summary>
-        internal bool 낒(CancellationToken cancellationToken, string instrumentName, out 냎냼 error)
+        internal bool 낒(CancellationToken cancellationToken, string instrumentName, out DeribitError error)
         {
             return this.ClosePosition(cancellationToken, instrumentName, DeribitOrderType.Market, double.NaN, out error);
         }
 
-        internal bool 낿(CancellationToken cancellationToken, string instrumentName, double price, out 냎냼 error)
+        internal bool 낿(CancellationToken cancellationToken, string instrumentName, double price, out DeribitError error)
         {
             return this.ClosePosition(cancellationToken, instrumentName, DeribitOrderType.Limit, price, out error);
         }
@@ -361,9 +361,9 @@ namespace 냎
         /// <summary>
         /// Sends the instrument together with a fixed type constant rather than a caller value.
         /// </summary>
-        internal bool 낭(CancellationToken cancellationToken, string instrumentName, out 냎냼 error)
+        internal bool 낭(CancellationToken cancellationToken, string instrumentName, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낼,
                 Params = new Dictionary<string, object>
@@ -377,9 +377,9 @@ namespace 냎
             return error == null && result != null;
         }
 
-        private bool ClosePosition(CancellationToken cancellationToken, string instrumentName, DeribitOrderType orderType, double price, out 냎냼 error)
+        private bool ClosePosition(CancellationToken cancellationToken, string instrumentName, DeribitOrderType orderType, double price, out DeribitError error)
         {
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎냥,
                 Params = new Dictionary<string, object>
@@ -412,7 +412,7 @@ namespace 냎
         /// </summary>
         private void SendSubscription(string method)
         {
-            var subscriptionRequest = new 냎냧
+            var subscriptionRequest = new DeribitRequest
             {
                 Method = method,
                 Params = new Dictionary<string, object>
@@ -431,7 +431,7 @@ namespace 냎
         /// order; the same timestamp, nonce and data values must also go in the request, or the
         /// signature will not match them.
         /// </summary>
-        private bool Authenticate(CancellationToken cancellationToken, out 냎냼 error)
+        private bool Authenticate(CancellationToken cancellationToken, out DeribitError error)
         {
             // Uses the platform clock rather than the machine clock, so any platform time
             // correction is applied to the signed timestamp.
@@ -442,7 +442,7 @@ namespace 냎
             var nonce = 냎낣.냎낒냞;
             var data = 냎낣.냎냻;
             var signature = DeribitLoginSigner.낿(this.apiSecret, $"{timestamp}\n{nonce}\n{data}");
-            var request = new 냎냧
+            var request = new DeribitRequest
             {
                 Method = 냎낣.냎낒냶,
                 Params = new Dictionary<string, object>
@@ -456,7 +456,7 @@ namespace 냎
                     [냎낣.냎낒낟] = 냎낣.냎낒냆
                 }
             };
-            var result = this.낿<냎남>(request, cancellationToken, out error);
+            var result = this.낿<DeribitAuth>(request, cancellationToken, out error);
             if (error != null)
                 return false;
 
