@@ -9,7 +9,7 @@ using PoloniexVendor.PoloniexAPI.Utilities;
 namespace PoloniexVendor.PoloniexAPI.Clients.Core
 {
     /// <summary>
-    /// Base of the REST clients (TradingClient, and the public client that calls it 낷낔): a command with its parameters goes out through
+    /// Base of the REST clients (TradingClient, and the public client that calls it ApiClientBase): a command with its parameters goes out through
     /// the subclass's ProcessRequest; the reply text is read into the body or the exchange's error.
     /// </summary>
     internal abstract class ApiClientBase

@@ -5,9 +5,9 @@ using System.Collections.Generic;
 namespace 낷
 {
     /// <summary>
-    /// Deserialization goes through the 낷냒 converter rather than the default dictionary handling,
+    /// Deserialization goes through the KeyValuePairElementConverter converter rather than the default dictionary handling,
     /// so key and value parsing follow that converter.
     /// </summary>
-    [JsonConverter(typeof(낷냒))]
+    [JsonConverter(typeof(KeyValuePairElementConverter))]
     class CurrencyAmounts : Dictionary<string, double> { }
 }

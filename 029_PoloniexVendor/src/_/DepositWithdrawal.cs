@@ -9,7 +9,7 @@ namespace 낷
     /// </summary>
     class DepositWithdrawal
     {
-        private 낷넀 type;
+        private PoloniexTransferType type;
 
         private string currency;
         private string address;
@@ -21,7 +21,7 @@ namespace 낷
         private int withdrawalNumber;
         private string ipAddress;
 
-        public 낷넀 Type
+        public PoloniexTransferType Type
         {
             get { return type; }
             set { type = value; }

@@ -7,7 +7,7 @@ namespace 낷
     /// <summary>
     /// Represents an active margined position
     /// </summary>
-    class MarginPosition : 낷냓, IEquatable<MarginPosition>
+    class MarginPosition : PoloniexTradeBase, IEquatable<MarginPosition>
     {
         private double basePrice;
         private double liquidationPrice;
@@ -58,7 +58,7 @@ namespace 낷
         /// <summary>
         /// Always 냫냲, since a margin position is never a plain exchange account.
         /// </summary>
-        public override 낷냹 AccountType
+        public override PoloniexAccountType AccountType
         {
             get
             {

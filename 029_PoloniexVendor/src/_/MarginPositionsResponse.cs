@@ -6,7 +6,7 @@ namespace 낷
     /// <summary>
     /// Response recieved for a margin position query
     /// </summary>
-    [JsonConverter(typeof(낷냦))]
+    [JsonConverter(typeof(PositionsConverter))]
     class MarginPositionsResponse
     {
         private List<MarginPosition> positions;

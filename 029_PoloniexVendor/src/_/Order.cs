@@ -6,7 +6,7 @@ namespace 낷
     /// <summary>
     /// Model of an order
     /// </summary>
-    class Order : 낷냓, IEquatable<Order>
+    class Order : PoloniexTradeBase, IEquatable<Order>
     {
         /// <summary>
         /// OrderNumber is a long, so ids above Int32 range still fit.
@@ -15,7 +15,7 @@ namespace 낷
         private double startingAmount;
         private bool margin;
 
-        private 낷낛 status;
+        private PoloniexOrderStatus status;
 
         /// <summary>
         /// Unique order id
@@ -50,7 +50,7 @@ namespace 낷
         /// <summary>
         /// Current state of the order
         /// </summary>
-        public 낷낛 Status
+        public PoloniexOrderStatus Status
         {
             get { return status; }
             set { status = value; }
@@ -59,7 +59,7 @@ namespace 낷
         /// <summary>
         /// AccountType of this trade
         /// </summary>
-        public override 낷냹 AccountType
+        public override PoloniexAccountType AccountType
         {
             // Derived from Margin, not stored: false maps to 냫낧 and true maps to 냫냲.
             get
@@ -72,7 +72,7 @@ namespace 낷
         }
 
         /// <summary>
-        /// Orders not yet given a status report 낷낛.냫내.
+        /// Orders not yet given a status report PoloniexOrderStatus.냫내.
         /// </summary>
         public Order()
         {

@@ -7,7 +7,7 @@ namespace 낷
     /// <summary>
     /// Orderbook object model
     /// </summary>
-    [JsonConverter(typeof(낷넇))]
+    [JsonConverter(typeof(OrderbookConverter))]
     class Orderbook
     {
         private string symbol;

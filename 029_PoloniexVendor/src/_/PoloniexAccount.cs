@@ -10,7 +10,7 @@ namespace 낷
     /// </summary>
     class PoloniexAccount
     {
-        private 낷냹 type;
+        private PoloniexAccountType type;
 
         private string name;
         private List<PoloniexVendor.PoloniexAPI.Models.PoloniexCurrency> currencies;
@@ -27,7 +27,7 @@ namespace 낷
         private int positionsCount;
         private int ordersCount;
 
-        public 낷냹 Type {
+        public PoloniexAccountType Type {
             get { return type; }
             set { type = value; }
         }
@@ -70,7 +70,7 @@ namespace 낷
         /// Type is fixed at construction; the empty list and zeroed MarginSummary mean a fresh
         /// account reports no currencies and zero margin values.
         /// </summary>
-        public PoloniexAccount(낷냹 t)
+        public PoloniexAccount(PoloniexAccountType t)
         {
             Type = t;
             Currencies = new List<PoloniexCurrency>();

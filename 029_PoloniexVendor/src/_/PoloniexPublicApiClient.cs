@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 
 namespace 낷
 {
-    internal class PoloniexPublicApiClient : 낷낔
+    internal class PoloniexPublicApiClient : ApiClientBase
     {
         private const string PublicPath = "/public";
         private const string TickerCommand = "returnTicker";
@@ -28,7 +28,7 @@ namespace 낷
 
             async Task<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexTicker>> EX()
             {
-                var response = await 낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexTicker>>(a.aw.낒납(), Array.Empty<낷넊>());
+                var response = await 낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexTicker>>(a.aw.낒납(), Array.Empty<RequestParameter>());
                 return PoloniexVendor.PoloniexAPI.Utilities.PoloniexAPIUtilities.ProcessTickersResponse(낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexTicker>>(response));
             }
         }
@@ -42,7 +42,7 @@ namespace 낷
                 // This uses the same command as the parameterless overload but sends one extra
                 // parameter.
                 var response = await 낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexTicker>>(a.aw.낒납(),
-                    new 낷넊(a.aw.냄(), a.aw.넂()));
+                    new RequestParameter(a.aw.냄(), a.aw.넂()));
                 return PoloniexVendor.PoloniexAPI.Utilities.PoloniexAPIUtilities.ProcessTickersResponse(낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexTicker>>(response));
             }
         }
@@ -53,7 +53,7 @@ namespace 낷
 
             async Task<List<PoloniexVendor.PoloniexAPI.Models.PoloniexCurrency>> EX()
             {
-                var response = await 낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexCurrency>>(a.aw.낒냬(), Array.Empty<낷넊>());
+                var response = await 낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexCurrency>>(a.aw.낒냬(), Array.Empty<RequestParameter>());
                 var currencies = new List<PoloniexVendor.PoloniexAPI.Models.PoloniexCurrency>();
                 foreach (var pair in 낿<Dictionary<string, PoloniexVendor.PoloniexAPI.Models.PoloniexCurrency>>(response))
                 {
@@ -68,16 +68,16 @@ namespace 낷
             }
         }
 
-        public Task<낷냙> 낿(string t, int x)
+        public Task<Orderbook> 낿(string t, int x)
         {
             return EX();
 
-            async Task<낷냙> EX()
+            async Task<Orderbook> EX()
             {
-                var response = await 낿<낷냙>(a.aw.낒너(),
-                    new 낷넊(a.aw.냷(), t),
-                    new 낷넊(a.aw.낒난(), x));
-                var orderBook = 낿<낷냙>(response);
+                var response = await 낿<Orderbook>(a.aw.낒너(),
+                    new RequestParameter(a.aw.냷(), t),
+                    new RequestParameter(a.aw.낒난(), x));
+                var orderBook = 낿<Orderbook>(response);
                 // The requested pair is written onto the parsed book, so callers can match it to
                 // the symbol they asked for.
                 orderBook.Symbol = t;
@@ -85,36 +85,36 @@ namespace 낷
             }
         }
 
-        public Task<List<낷낼>> 낿(string t, int x, int y, int @as)
+        public Task<List<PoloniexCandle>> 낿(string t, int x, int y, int @as)
         {
             return EX();
 
-            async Task<List<낷낼>> EX()
+            async Task<List<PoloniexCandle>> EX()
             {
-                var response = await 낿<List<낷낼>>(a.aw.낒낷(),
-                    new 낷넊(a.aw.냷(), t),
-                    new 낷넊(a.aw.낒냂(), x),
-                    new 낷넊(a.aw.낒낤(), y),
-                    new 낷넊(a.aw.낒냭(), @as));
-                return 낿<List<낷낼>>(response);
+                var response = await 낿<List<PoloniexCandle>>(a.aw.낒낷(),
+                    new RequestParameter(a.aw.냷(), t),
+                    new RequestParameter(a.aw.낒냂(), x),
+                    new RequestParameter(a.aw.낒낤(), y),
+                    new RequestParameter(a.aw.낒냭(), @as));
+                return 낿<List<PoloniexCandle>>(response);
             }
         }
 
-        public Task<List<낷냑>> 낿(string t, int x, int y)
+        public Task<List<PoloniexTrade>> 낿(string t, int x, int y)
         {
             return EX();
 
-            async Task<List<낷냑>> EX()
+            async Task<List<PoloniexTrade>> EX()
             {
-                var response = await 낿<List<낷냑>>(a.aw.낒냣(),
-                    new 낷넊(a.aw.냷(), t),
-                    new 낷넊(a.aw.낒낤(), x),
-                    new 낷넊(a.aw.낒냭(), y));
-                return 낿<List<낷냑>>(response);
+                var response = await 낿<List<PoloniexTrade>>(a.aw.낒냣(),
+                    new RequestParameter(a.aw.냷(), t),
+                    new RequestParameter(a.aw.낒낤(), x),
+                    new RequestParameter(a.aw.낒냭(), y));
+                return 낿<List<PoloniexTrade>>(response);
             }
         }
 
-        protected override Task 낿(낷냿 t)
+        protected override Task 낿(ApiRequest t)
         {
             return EX();
 
@@ -141,7 +141,7 @@ namespace 낷
                 {
                     // Cancelling the connection token ends the wait, and the resulting exception
                     // is caught below like any other failure.
-                    var response = await 냫냞.SendAsync(request, 낷냁.ConnectionCancellationToken);
+                    var response = await 냫냞.SendAsync(request, PoloniexExtensions.ConnectionCancellationToken);
                     // The body is stored whatever the HTTP status code, so error replies reach the
                     // parser as ordinary text.
                     t.냫낵 = await response.Content.ReadAsStringAsync();
