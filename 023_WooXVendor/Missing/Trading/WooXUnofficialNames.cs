@@ -1,13 +1,12 @@
 // The names the part's request and history classes (src/_/WooXUnofficial.cs, namespace 냭) stand under: the trading
 // vendor names them WooXOrderRequest, WooXChildOrderRequest and WooXCancelOrderRequest; their hidden types are the
-// part's symbol info (냭넌: WooXSymbol) and execution (냭납: IWooXExecution, the trade row being one).
+// part's symbol info (WooXSymbol) and execution (IWooXExecution, the trade row being one).
 global using WooXOrderRequest = 냭.WooXPlaceOrderRequest;
 global using WooXChildOrderRequest = 냭.WooXChildOrder;
 global using WooXCancelOrderRequest = 냭.WooXCancelOrderRequest;
 global using WooXTrade = 냭.WooXTrade;
 global using WooXTransfer = 냭.WooXTransfer;
-global using 냭넌 = Unbroken.WooXVendor.ClientGetHostSymbolInfoData;
-global using 냭납 = WooXVendor.API.IWooXExecution;
+global using IWooXExecution = WooXVendor.API.IWooXExecution;
 
 namespace 냭
 {
@@ -19,7 +18,7 @@ namespace 냭
     }
 
     /// <summary>The stream answer's shape (WooXWebSocketResponse&lt;T&gt; adds its request id): its result under the stream's data key.</summary>
-    internal class 냭날<T>
+    internal class WooXWebSocketResponseBase<T>
     {
         [Newtonsoft.Json.JsonProperty("event")]
         public string Event { get; set; }

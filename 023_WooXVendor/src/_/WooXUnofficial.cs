@@ -100,8 +100,8 @@ namespace 냭
         /// The symbol is taken once from SymbolId and is read-only afterwards, so a request cannot
         /// be moved to another symbol.
         /// </summary>
-        public WooXPlaceOrderRequest(냭넌 symbolInfo) { symbol = symbolInfo.SymbolId; }
-        public WooXPlaceOrderRequest(냭넌 symbolInfo, WooXSide side, WooXOrderType type) : this(symbolInfo)
+        public WooXPlaceOrderRequest(WooXSymbol symbolInfo) { symbol = symbolInfo.SymbolId; }
+        public WooXPlaceOrderRequest(WooXSymbol symbolInfo, WooXSide side, WooXOrderType type) : this(symbolInfo)
         {
             Side = side;
             Type = type;
@@ -111,13 +111,13 @@ namespace 냭
 
         #region Methods
         internal static WooXPlaceOrderRequest CreateLimit(
-                냭넌 symbolInfo,
+                WooXSymbol symbolInfo,
                 double price, double quantity,
                 WooXSide side, WooXOrderType type)
         {
             return new WooXPlaceOrderRequest(symbolInfo, side, type) { OrderQuantity = quantity, Price = price };
         }
-        internal static WooXPlaceOrderRequest CreateMarket(냭넌 symbolInfo, WooXSide side)
+        internal static WooXPlaceOrderRequest CreateMarket(WooXSymbol symbolInfo, WooXSide side)
         {
             return new WooXPlaceOrderRequest(symbolInfo, side, WooXOrderType.Market);
         }
@@ -125,7 +125,7 @@ namespace 냭
         /// No quantity is set here, unlike CreateStopLimit and CreateTrailingStop. The request is a
         /// Market order with StopMarket combination and Stop algo type.
         /// </summary>
-        internal static WooXPlaceOrderRequest CreateStopMarket(냭넌 symbolInfo,
+        internal static WooXPlaceOrderRequest CreateStopMarket(WooXSymbol symbolInfo,
                 double triggerPrice, WooXSide side)
         {
             return new WooXPlaceOrderRequest(symbolInfo, side, WooXOrderType.Market)
@@ -139,7 +139,7 @@ namespace 냭
         /// The caller's type is kept as the order type, while the combination is fixed to StopLimit
         /// and the algo type to Stop. Both Price and TriggerPrice are set.
         /// </summary>
-        internal static WooXPlaceOrderRequest CreateStopLimit(냭넌 symbolInfo,
+        internal static WooXPlaceOrderRequest CreateStopLimit(WooXSymbol symbolInfo,
                 double price, double triggerPrice, double quantity,
                 WooXSide side, WooXOrderType type)
         {
@@ -159,7 +159,7 @@ namespace 냭
         /// leaves ActivatedPrice unset.
         /// </summary>
         internal static WooXPlaceOrderRequest CreateTrailingStop(
-                냭넌 symbolInfo,
+                WooXSymbol symbolInfo,
                 WooXSide side,
                 double callbackValue, double quantity, double? activatedPrice)
         {
@@ -176,7 +176,7 @@ namespace 냭
         /// Built with the symbol-only constructor, so Side and Type stay null; each child order
         /// carries its own side, trigger price and algo type instead. ReduceOnly is forced true.
         /// </summary>
-        internal static WooXPlaceOrderRequest CreatePositionalSlTp(냭넌 symbolInfo, WooXChildOrder[] childOrders)
+        internal static WooXPlaceOrderRequest CreatePositionalSlTp(WooXSymbol symbolInfo, WooXChildOrder[] childOrders)
         {
             return new WooXPlaceOrderRequest(symbolInfo)
             {
@@ -205,8 +205,8 @@ namespace 냭
         #endregion
 
         #region Constructors
-        public WooXCancelOrderRequest(냭넌 symbolInfo) { symbol = symbolInfo.SymbolId; }
-        public WooXCancelOrderRequest(냭넌 symbolInfo, string orderId) : this(symbolInfo)
+        public WooXCancelOrderRequest(WooXSymbol symbolInfo) { symbol = symbolInfo.SymbolId; }
+        public WooXCancelOrderRequest(WooXSymbol symbolInfo, string orderId) : this(symbolInfo)
         {
             OrderId = orderId;
         }
@@ -280,7 +280,7 @@ namespace 냭
         public DateTime? UpdatedTime { get => 낤.낤낓.낿(updatedTimestamp); }
         #endregion
     }
-    internal class WooXTrade : 냭납
+    internal class WooXTrade : IWooXExecution
     {
         #region Properties
         private string symbol;
@@ -358,7 +358,7 @@ namespace 냭
     /// Adds only the echoed request id to the base response shape, so a reply can be matched to the
     /// WooXWebSocketRequest with the same Id.
     /// </summary>
-    internal class WooXWebSocketResponse<T> : 냭날<T>
+    internal class WooXWebSocketResponse<T> : WooXWebSocketResponseBase<T>
     {
         #region Properties
 
