@@ -2,8 +2,8 @@ global using IFundingRateInfo = KuCoinVendor.Internal.IFundingInfo;
 global using ILeverageInfo = KuCoinVendor.Internal.ILeverageInfo;
 // The spot kline row JsonSpotCandleItemConverter fills is the part's FuturesCandle (the same bar).
 global using Candle = KuCoinVendor.Futures.FuturesCandle;
-// The futures kline 납.납낒 that JsonDerivativeCandleItemConverter fills (time, open, high, low, close, volume) is the same bar.
-global using 납낒 = KuCoinVendor.Futures.FuturesCandle;
+// The futures kline that JsonDerivativeCandleItemConverter fills (time, open, high, low, close, volume) is the same bar.
+global using FuturesCandle = KuCoinVendor.Futures.FuturesCandle;
 // The spot symbol's base and kind are the part's KuCoinSymbol and its kind KuCoinSymbolType.
 global using SymbolInfoBase = KuCoinVendor.Futures.KuCoinSymbol;
 global using SymbolKind = KuCoinVendor.Api.KuCoinSymbolType;

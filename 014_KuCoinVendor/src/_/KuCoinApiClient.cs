@@ -453,7 +453,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     #region Data
 
-    internal virtual 납낒[] 낿(납낿 symbol, 냬.냬냃 period, DateTime from, DateTime to, CancellationToken token,
+    internal virtual FuturesCandle[] 낿(납낿 symbol, 냬.냬냃 period, DateTime from, DateTime to, CancellationToken token,
         out string error)
     {
         error = a.ai.냙();
@@ -824,12 +824,12 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         return httpClient;
     }
 
-    protected IList<납낒> 낿(Func<DateTime, DateTime, 납낒[]> loader, DateTime from,
+    protected IList<FuturesCandle> 낿(Func<DateTime, DateTime, FuturesCandle[]> loader, DateTime from,
         DateTime to, int pageSize, 냬.냬냒 direction, CancellationToken token)
     {
         // The map is keyed by bar time, so bars repeated where two pages overlap collapse into
         // one. The result comes back in time order.
-        var before = new SortedList<DateTime, 납낒>();
+        var before = new SortedList<DateTime, FuturesCandle>();
         var values = true;
 
         while (values)

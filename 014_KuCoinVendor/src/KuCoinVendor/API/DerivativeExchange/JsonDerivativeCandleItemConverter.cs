@@ -14,8 +14,8 @@ namespace KuCoinVendor.API.DerivativeExchange
     [JsonConverter(typeof(JsonDerivativeCandleItemConverter))]
     internal class DerivativeCandlesResult
     {
-        private IList<납낒> candles;
-        public IList<납낒> Candles
+        private IList<FuturesCandle> candles;
+        public IList<FuturesCandle> Candles
         {
             get
             {
@@ -52,11 +52,11 @@ namespace KuCoinVendor.API.DerivativeExchange
             {
                 var res = new DerivativeCandlesResult()
                 {
-                    Candles = new List<납낒>()
+                    Candles = new List<FuturesCandle>()
                 };
                 foreach (var jToken1 in jToken)
                 {
-                    var historyItem = new 납낒()
+                    var historyItem = new FuturesCandle()
                     {
                         Time = DateTimeOffset.FromUnixTimeMilliseconds(jToken1[0].Value<long>()).UtcDateTime,
                         Open = jToken1[1].Value<double>(),
