@@ -161,29 +161,29 @@ internal class WooXOrderBookManager
                         }
                         foreach (var asksSub in tempDepth.Asks)
                         {
-                            var key = asksSub[0];
-                            var num = asksSub[1];
+                            var price = asksSub[0];
+                            var size = asksSub[1];
                             // A size of zero deletes the level; any other size replaces it.
-                            if (num != 0.0)
+                            if (size != 0.0)
                             {
-                                asks[key] = num;
+                                asks[price] = size;
                             }
                             else
                             {
-                                asks.Remove(key);
+                                asks.Remove(price);
                             }
                         }
                         foreach (var bidsSub in tempDepth.Bids)
                         {
-                            var key2 = bidsSub[0];
-                            var num2 = bidsSub[1];
-                            if (num2 != 0.0)
+                            var price = bidsSub[0];
+                            var size = bidsSub[1];
+                            if (size != 0.0)
                             {
-                                bids[key2] = num2;
+                                bids[price] = size;
                             }
                             else
                             {
-                                bids.Remove(key2);
+                                bids.Remove(price);
                             }
                         }
                     }

@@ -338,18 +338,18 @@ namespace DeribitVendor
             // Synthetic underliers exist only in this vendor and have no exchange feed, so quote
             // and order book subscriptions are skipped for them and Last is routed through a real
             // option of the same series.
-            bool flag = this.instruments.TryGetValue(parameters.SymbolId, out var value) && value.IsSynthetic;
+            bool isSynthetic = this.instruments.TryGetValue(parameters.SymbolId, out var value) && value.IsSynthetic;
             switch (parameters.SubscribeType)
             {
                 case SubscribeQuoteType.Quote:
-                    if (!flag)
+                    if (!isSynthetic)
                     {
                         this.client.SubscribeQuotes(parameters.SymbolId, parameters.CancellationToken);
                     }
 
                     break;
                 case SubscribeQuoteType.Level2:
-                    if (!flag)
+                    if (!isSynthetic)
                     {
                         // An empty DOMQuote goes out before the book subscription so the terminal
                         // drops any depth left over from an earlier subscription.
@@ -359,7 +359,7 @@ namespace DeribitVendor
 
                     break;
                 case SubscribeQuoteType.Last:
-                    if (flag)
+                    if (isSynthetic)
                     {
                         if (this.optionSeries.TryGetValue(parameters.SymbolId, out var value2))
                         {
@@ -379,25 +379,25 @@ namespace DeribitVendor
         {
             // Must mirror SubscribeSymbol exactly, so every channel opened there for real or
             // synthetic symbols is closed here with the same arguments.
-            bool flag = this.instruments.TryGetValue(parameters.SymbolId, out var value) && value.IsSynthetic;
+            bool isSynthetic = this.instruments.TryGetValue(parameters.SymbolId, out var value) && value.IsSynthetic;
             switch (parameters.SubscribeType)
             {
                 case SubscribeQuoteType.Quote:
-                    if (!flag)
+                    if (!isSynthetic)
                     {
                         this.client.UnsubscribeQuotes(parameters.SymbolId, parameters.CancellationToken);
                     }
 
                     break;
                 case SubscribeQuoteType.Level2:
-                    if (!flag)
+                    if (!isSynthetic)
                     {
                         this.client.UnsubscribeOrderBook(parameters.SymbolId, parameters.CancellationToken);
                     }
 
                     break;
                 case SubscribeQuoteType.Last:
-                    if (flag)
+                    if (isSynthetic)
                     {
                         if (this.optionSeries.TryGetValue(parameters.SymbolId, out var value2))
                         {
@@ -463,29 +463,29 @@ namespace DeribitVendor
                                 }
 
                                 added++;
-                                long num = DateTimeOffset.FromUnixTimeMilliseconds(trade.Timestamp).Ticks;
+                                long tradeTicks = DateTimeOffset.FromUnixTimeMilliseconds(trade.Timestamp).Ticks;
                                 // Trades at exactly FromTime are left out, trades at ToTime are
                                 // kept.
-                                if (requestParameters.FromTime.Ticks >= num || requestParameters.ToTime.Ticks < num)
+                                if (requestParameters.FromTime.Ticks >= tradeTicks || requestParameters.ToTime.Ticks < tradeTicks)
                                 {
                                     continue;
                                 }
 
                                 // Keeps tick times strictly rising: three trades in the same
                                 // millisecond at tick t become t, t+1 and t+2.
-                                if (num <= lastTicks)
+                                if (tradeTicks <= lastTicks)
                                 {
-                                    num = lastTicks + 1;
+                                    tradeTicks = lastTicks + 1;
                                 }
 
                                 list.Add(new HistoryItemLast
                                 {
                                     Price = (double)trade.Price,
-                                    TicksLeft = num,
+                                    TicksLeft = tradeTicks,
                                     Volume = (double)trade.Amount,
                                     AggressorFlag = DeribitConverter.ToAggressorFlag(trade.Direction)
                                 });
-                                lastTicks = num;
+                                lastTicks = tradeTicks;
                             }
 
                             hasMore = historyResult.HasMore;
@@ -518,12 +518,12 @@ namespace DeribitVendor
                     long startTimestamp = new DateTimeOffset(dateTime).ToUnixTimeMilliseconds();
                     string resolution = DeribitConverter.ToResolution(historyAggregationTime.Period);
                     DateTime dateTime3 = requestParameters.ToTime;
-                    bool flag = true;
-                    while (flag)
+                    bool hasMorePages = true;
+                    while (hasMorePages)
                     {
                         // The loop repeats only when a page added bars; an empty or filtered-out
                         // page ends it.
-                        flag = false;
+                        hasMorePages = false;
                         List<IHistoryItem> list2 = new List<IHistoryItem>();
                         long endTimestamp = new DateTimeOffset(dateTime3).ToUnixTimeMilliseconds();
                         DeribitChartResult historyResult2 = this.client.GetChartData(requestParameters.SymbolId, resolution, startTimestamp, endTimestamp, requestParameters.CancellationToken, out error);
@@ -542,10 +542,10 @@ namespace DeribitVendor
                         {
                             for (int i = 0; i < historyResult2.Count; i++)
                             {
-                                long num2 = DateTimeOffset.FromUnixTimeMilliseconds(historyResult2.Ticks[i]).Ticks;
+                                long barTicks = DateTimeOffset.FromUnixTimeMilliseconds(historyResult2.Ticks[i]).Ticks;
                                 // Bars outside FromTime to ToTime, both ends inclusive, are
                                 // dropped.
-                                if (requestParameters.FromTime.Ticks <= num2 && requestParameters.ToTime.Ticks >= num2)
+                                if (requestParameters.FromTime.Ticks <= barTicks && requestParameters.ToTime.Ticks >= barTicks)
                                 {
                                     list2.Add(new HistoryItemBar
                                     {
@@ -553,7 +553,7 @@ namespace DeribitVendor
                                         High = (double)historyResult2.High[i],
                                         Low = (double)historyResult2.Low[i],
                                         Close = (double)historyResult2.Close[i],
-                                        TicksLeft = num2,
+                                        TicksLeft = barTicks,
                                         Volume = (double)historyResult2.Cost[i]
                                     });
                                 }
@@ -569,7 +569,7 @@ namespace DeribitVendor
                             // Each earlier page goes in front so the final list stays in ascending
                             // order.
                             list.InsertRange(0, list2);
-                            flag = true;
+                            hasMorePages = true;
                         }
 
                         // Stops once the window end has moved to or before FromTime.
@@ -776,7 +776,7 @@ namespace DeribitVendor
             }
 
             // The minimum trade amount serves as minimum lot, lot step and notional step alike.
-            double num = (double)instrument.MinTradeAmount;
+            double minTradeAmount = (double)instrument.MinTradeAmount;
             DateTime date = DateTimeOffset.FromUnixTimeMilliseconds(instrument.ExpirationTimestamp).Date;
             // A zero tick size would give a tick list with a zero step, so 0.0001 is used instead.
             decimal d = ((instrument.TickSize != 0m) ? instrument.TickSize : 0.0001m);
@@ -795,9 +795,9 @@ namespace DeribitVendor
                 QuotingType = SymbolQuotingType.Price,
                 DeltaCalculationType = DeltaCalculationType.Simple,
                 LotSize = 1.0,
-                NotionalValueStep = num,
-                LotStep = num,
-                MinLot = num,
+                NotionalValueStep = minTradeAmount,
+                LotStep = minTradeAmount,
+                MinLot = minTradeAmount,
                 VariableTickList = new List<VariableTick>
         {
             new VariableTick((double)d)
@@ -885,7 +885,7 @@ namespace DeribitVendor
 
             // Expiration is set eight hours into the parsed expiry day; creation time is given the
             // same value.
-            long num = new DateTimeOffset(result.AddHours(8.0)).ToUnixTimeMilliseconds();
+            long expirationTimestamp = new DateTimeOffset(result.AddHours(8.0)).ToUnixTimeMilliseconds();
             return new DeribitInstrument(true)
             {
                 Name = array[0] + a.j.냠() + array[1],
@@ -896,8 +896,8 @@ namespace DeribitVendor
                 IsActive = true,
                 Kind = DeribitInstrumentKind.Future,
                 TickSize = template?.TickSize ?? 0.01m,
-                ExpirationTimestamp = num,
-                CreationTimestamp = num,
+                ExpirationTimestamp = expirationTimestamp,
+                CreationTimestamp = expirationTimestamp,
                 OptionType = DeribitOptionType.None,
                 SettlementPeriod = string.Empty
             };

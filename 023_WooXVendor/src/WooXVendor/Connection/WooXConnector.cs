@@ -184,11 +184,11 @@ namespace WooXVendor.Connection
 		{
 			// Page size sent with each request; LoadPages stops once a page comes back with fewer
 			// rows than the page size reported by the server.
-			int num = 5000;
+			int pageSize = 5000;
 			string pageError = null;
 			WooXHistoricalKline[] array = this.LoadPages<WooXHistoricalKline>(delegate(int page)
 			{
-				using (WooXPublicRequestBuilder requestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.TypeParam(), period.GetEnumMember()).AddParameter(StringTable.StartTimeParam(), from.ToUnixMilliseconds()).AddParameter(StringTable.EndTimeParam(), to.ToUnixMilliseconds()).AddParameter(StringTable.PageParam(), (long)page).AddParameter(StringTable.SizeParam(), (long)num))
+				using (WooXPublicRequestBuilder requestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.TypeParam(), period.GetEnumMember()).AddParameter(StringTable.StartTimeParam(), from.ToUnixMilliseconds()).AddParameter(StringTable.EndTimeParam(), to.ToUnixMilliseconds()).AddParameter(StringTable.PageParam(), (long)page).AddParameter(StringTable.SizeParam(), (long)pageSize))
 				{
 					string text = requestBuilder.BuildUrl(this.settings.HistoricalKlineRestAPI, StringTable.KlineHistoryPath());
 					WooXRestResponse<WooXPagedResponse<WooXHistoricalKline[]>> response = this.GetRestResponse<WooXPagedResponse<WooXHistoricalKline[]>>(text, this.waiters.GetHistoryCandlesWaiter, cancellationToken);
@@ -205,9 +205,9 @@ namespace WooXVendor.Connection
 		internal WooXHistoryTrade[] GetRecentTrades(WooXSymbol symbol, CancellationToken cancellationToken, out string error)
 		{
 			// The recent trades call asks for at most 500 trades in one request, with no paging.
-			int num = 500;
+			int limit = 500;
 			WooXRestResponse<WooXHistoryTrade[]> response;
-			using (WooXPublicRequestBuilder wooXPublicRequestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.LimitParam(), (long)num))
+			using (WooXPublicRequestBuilder wooXPublicRequestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.LimitParam(), (long)limit))
 			{
 				string text = wooXPublicRequestBuilder.BuildUrl(this.settings.RestAPI, StringTable.MarketTradesPath());
 				response = this.GetRestResponse<WooXHistoryTrade[]>(text, this.waiters.GetHistoryTickWaiter, cancellationToken);
@@ -218,11 +218,11 @@ namespace WooXVendor.Connection
 
 		internal WooXHistoryTrade[] GetHistoryTrades(WooXSymbol symbol, DateTime from, DateTime to, CancellationToken cancellationToken, out string error)
 		{
-			int num = 5000;
+			int pageSize = 5000;
 			string pageError = null;
 			WooXHistoryTrade[] array = this.LoadPagesInRange<WooXHistoryTrade>(delegate(int page)
 			{
-				using (WooXPublicRequestBuilder requestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.StartTimeParam(), from.ToUnixMilliseconds()).AddParameter(StringTable.PageParam(), (long)page).AddParameter(StringTable.SizeParam(), (long)num))
+				using (WooXPublicRequestBuilder requestBuilder = new WooXPublicRequestBuilder().AddParameter(StringTable.SymbolParam(), symbol.SymbolId).AddParameter(StringTable.StartTimeParam(), from.ToUnixMilliseconds()).AddParameter(StringTable.PageParam(), (long)page).AddParameter(StringTable.SizeParam(), (long)pageSize))
 				{
 					string text = requestBuilder.BuildUrl(this.settings.HistoricalKlineRestAPI, StringTable.TradeHistoryPath());
 					WooXRestResponse<WooXPagedResponse<WooXHistoryTrade[]>> response = this.GetRestResponse<WooXPagedResponse<WooXHistoryTrade[]>>(text, this.waiters.GetHistoryTickWaiter, cancellationToken);
@@ -623,12 +623,12 @@ namespace WooXVendor.Connection
 		/// </summary>
 		protected T[] LoadPages<T>(Func<int, WooXPagedResponse<T[]>> loadPage, CancellationToken cancellationToken)
 		{
-			int num = 1;
-			bool flag = true;
+			int pageNumber = 1;
+			bool hasMorePages = true;
 			List<T> list = new List<T>();
-			while (flag && !cancellationToken.IsCancellationRequested)
+			while (hasMorePages && !cancellationToken.IsCancellationRequested)
 			{
-				WooXPagedResponse<T[]> page = (loadPage != null) ? loadPage(num) : null;
+				WooXPagedResponse<T[]> page = (loadPage != null) ? loadPage(pageNumber) : null;
 				// A null or empty page ends the loop, so a first page with no rows returns an
 				// empty array, not null.
 				if (((page != null) ? page.Result : null) == null || page.Result.Length == 0)
@@ -636,13 +636,13 @@ namespace WooXVendor.Connection
 					break;
 				}
 				list.AddRange(page.Result);
-				if (flag)
+				if (hasMorePages)
 				{
 					// Paging goes on only while a page is full: for example, with RecordsPerPage
 					// 5000 a page of 5000 rows asks for the next page, and a page of 4999 stops
 					// the loop. A missing Meta also stops it.
-					flag = (page.Meta != null && page.Result.Length == page.Meta.RecordsPerPage);
-					num++;
+					hasMorePages = (page.Meta != null && page.Result.Length == page.Meta.RecordsPerPage);
+					pageNumber++;
 				}
 			}
 			return list.ToArray();
@@ -654,12 +654,12 @@ namespace WooXVendor.Connection
 		/// </summary>
 		protected T[] LoadPagesInRange<T>(Func<int, WooXPagedResponse<T[]>> loadPage, DateTime from, DateTime to, CancellationToken cancellationToken) where T : WooXTimedItem
 		{
-			int num = 1;
-			bool flag = true;
+			int pageNumber = 1;
+			bool hasMorePages = true;
 			List<T> list = new List<T>();
-			while (flag && !cancellationToken.IsCancellationRequested)
+			while (hasMorePages && !cancellationToken.IsCancellationRequested)
 			{
-				WooXPagedResponse<T[]> page = (loadPage != null) ? loadPage(num) : null;
+				WooXPagedResponse<T[]> page = (loadPage != null) ? loadPage(pageNumber) : null;
 				if (((page != null) ? page.Result : null) == null || page.Result.Length == 0)
 				{
 					break;
@@ -672,18 +672,18 @@ namespace WooXVendor.Connection
 					{
 						if (row.Time > to)
 						{
-							// Rows past to end this page and the whole load, since clearing the
-							// flag also stops the outer loop.
-							flag = false;
+							// Rows past to end this page and the whole load, since clearing
+							// hasMorePages also stops the outer loop.
+							hasMorePages = false;
 							break;
 						}
 						list.Add(row);
 					}
 				}
-				if (flag)
+				if (hasMorePages)
 				{
-					flag = (page.Meta != null && page.Result.Length == page.Meta.RecordsPerPage);
-					num++;
+					hasMorePages = (page.Meta != null && page.Result.Length == page.Meta.RecordsPerPage);
+					pageNumber++;
 				}
 			}
 			return list.ToArray();

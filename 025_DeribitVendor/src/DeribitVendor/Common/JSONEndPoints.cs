@@ -378,10 +378,10 @@ namespace DeribitVendor.Common
 			// Count / 2 picks the upper middle entry when the count is even. With 4 strikes it
 			// takes index 2, the third lowest; with 5 it takes index 2, the true middle. The list
 			// is never empty here because a strike was just added.
-			int num = Strikes.Count / 2;
+			int middleIndex = Strikes.Count / 2;
 			// StrikeForSynthetic is recomputed only here, so assigning Strikes directly or
 			// changing the list from outside leaves it stale until the next AddStrike call.
-			StrikeForSynthetic = Strikes[num];
+			StrikeForSynthetic = Strikes[middleIndex];
 		}
 	}
 	internal class Order

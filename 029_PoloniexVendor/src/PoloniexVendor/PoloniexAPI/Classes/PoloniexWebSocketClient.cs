@@ -222,14 +222,14 @@ namespace PoloniexVendor.PoloniexAPI.Classes
                 var jContainer = JsonConvert.DeserializeObject<JContainer>(message);
                 // The first array element is a channel number, matched against the ticker Ids used
                 // as keys in channels.
-                int num = jContainer[0].Value<int>();
+                int channelId = jContainer[0].Value<int>();
                 // Messages numbered 1010 are dropped before lookup. Numbers with no channel are
                 // ignored.
-                if (num == 1010)
+                if (channelId == 1010)
                 {
                     return;
                 }
-                if (channels.TryGetValue(num, out var temp))
+                if (channels.TryGetValue(channelId, out var temp))
                 {
                     temp.ProcessMessage(jContainer);
                 }
