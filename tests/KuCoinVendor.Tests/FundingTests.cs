@@ -44,8 +44,8 @@ public sealed class FundingTests
     public void FirstFundingChangeAfterSeeding_TakesTheNewFundingTime()
     {
         var funding = new global::KuCoinVendor.API.DerivativeExchange.DerivativeFundingRate();
-        funding.Update(new 납.납낚 { FundingRate = 0.0001, nextFundingRateDateTime = 1000 });
-        Assert.True(funding.Update((냬.냬냊)new 납.납냄 { nextFundingRateDateTime = 2000 }));
+        funding.Update(new 납.FundingContract { FundingRate = 0.0001, nextFundingRateDateTime = 1000 });
+        Assert.True(funding.Update((냬.IFundingRecord)new 납.ContractFunding { nextFundingRateDateTime = 2000 }));
         Assert.Equal((0.0001, DateTimeOffset.FromUnixTimeMilliseconds(2000).UtcDateTime), (funding.FundingRate, funding.NextFundingTime));
     }
 }

@@ -97,7 +97,7 @@ namespace KuCoinVendor.Hub
         {
             PositionId = p.PositionId,
             AccountId = this.AccountId,
-            Side = p.Side == 냬.냬냾.넊낮 ? Side.Buy : Side.Sell,
+            Side = p.Side == 냬.PositionSide.넊낮 ? Side.Buy : Side.Sell,
             Quantity = Math.Abs(p.CurrentQty ?? 0),
             OpenPrice = p.AvgEntryPrice ?? double.NaN,
             OpenTime = p.OpenTime,
@@ -162,9 +162,9 @@ namespace KuCoinVendor.Hub
                 if (wallet?.Currency == null || !this.futuresBalances.TryGetValue(wallet.Currency, out var balance))
                     return;
                 if ((string)message["subject"] == EventSubjects.OrderMarginChange)
-                    balance.Update((냬.냬냛)wallet);
+                    balance.Update((냬.IOrderMarginChange)wallet);
                 else if ((string)message["subject"] == EventSubjects.AvailableBalanceChange)
-                    balance.Update((냬.냬냌)wallet);
+                    balance.Update((냬.IAvailableBalanceChange)wallet);
                 else
                     return;
                 this.PushMessage(this.CreateBalances(balance));

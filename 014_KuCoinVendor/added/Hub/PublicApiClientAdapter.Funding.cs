@@ -16,20 +16,20 @@ namespace KuCoinVendor.Hub
     /// </summary>
     internal partial class PublicApiClientAdapter
     {
-        private readonly ConcurrentDictionary<string, 냬냵> funding = new();
+        private readonly ConcurrentDictionary<string, FundingSubscription> funding = new();
         private FundingInfoPoller fundingPoller;
         private FundingTimeWatcher fundingWatcher;
 
         private void WatchFunding(SubscribeQuotesParameters p)
         {
             if (p.SubscribeType != SubscribeQuoteType.Level1 || !this.Contracts.TryGetValue(p.SymbolId, out var c)
-                || c is not 납.납낚 { SymbolType: KuCoinSymbolType.Perpetual, nextFundingRateDateTime: long next } contract)
+                || c is not 납.FundingContract { SymbolType: KuCoinSymbolType.Perpetual, nextFundingRateDateTime: long next } contract)
                 return;
             lock (this.funding)
             {
-                this.fundingPoller ??= new FundingInfoPoller(t => this.DerivativeRest.Get<납.납낚[]>("/api/v1/contracts/active", t, out _), this.OnFunding);
-                this.fundingWatcher ??= new FundingTimeWatcher((s, t) => this.DerivativeRest.Get<납.납냄>("/api/v1/contracts/" + s, t, out _), this.OnFunding);
-                var item = this.funding[p.SymbolId] = new 냬냵(contract);
+                this.fundingPoller ??= new FundingInfoPoller(t => this.DerivativeRest.Get<납.FundingContract[]>("/api/v1/contracts/active", t, out _), this.OnFunding);
+                this.fundingWatcher ??= new FundingTimeWatcher((s, t) => this.DerivativeRest.Get<납.ContractFunding>("/api/v1/contracts/" + s, t, out _), this.OnFunding);
+                var item = this.funding[p.SymbolId] = new FundingSubscription(contract);
                 this.fundingPoller.Add(item);
                 this.fundingWatcher.Add(next, item);
                 this.PushFunding(item);
@@ -48,13 +48,13 @@ namespace KuCoinVendor.Hub
             }
         }
 
-        private void OnFunding(냬냵 item, 냬냊 info)
+        private void OnFunding(FundingSubscription item, IFundingRecord info)
         {
             if (this.funding.TryGetValue(item.FundingSymbol.SymbolId, out var known) && known == item && item.FundingInfo.Update(info))
                 this.PushFunding(item);
         }
 
-        private void PushFunding(냬냵 item) => this.PushMessage(new DayBar(item.FundingSymbol.SymbolId, Core.Instance.TimeUtils.DateTimeUtcNow)
+        private void PushFunding(FundingSubscription item) => this.PushMessage(new DayBar(item.FundingSymbol.SymbolId, Core.Instance.TimeUtils.DateTimeUtcNow)
         {
             FundingRate = item.FundingInfo.FundingRate ?? double.NaN,
             FundingTime = item.FundingInfo.NextFundingTime ?? default

@@ -59,7 +59,7 @@ namespace KuCoinVendor.Hub
 
             if (this.DerivativeRest != null)
             {
-                var contracts = this.DerivativeRest.Get<납.납낚[]>("/api/v1/contracts/active", token, out var contractsError);
+                var contracts = this.DerivativeRest.Get<납.FundingContract[]>("/api/v1/contracts/active", token, out var contractsError);
                 if (!string.IsNullOrEmpty(contractsError))
                     return ConnectionResult.CreateFail(contractsError);
                 foreach (var c in contracts ?? [])

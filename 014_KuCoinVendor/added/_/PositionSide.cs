@@ -4,7 +4,7 @@ namespace 냬
     /// The side of a futures position (PositionData.Side): the first member for a long (quantity above zero), the
     /// second for a short or flat one.
     /// </summary>
-    internal enum 냬냾
+    internal enum PositionSide
     {
         넊낮,
         냃낿

@@ -15,7 +15,7 @@ internal class Fill
 
     private string orderId;
 
-    private 냬.냬냾? side;
+    private 냬.PositionSide? side;
 
     private double? price;
 
@@ -69,7 +69,7 @@ internal class Fill
     }
 
     [JsonProperty("side")]
-    public 냬.냬냾? Side
+    public 냬.PositionSide? Side
     {
         get
         {

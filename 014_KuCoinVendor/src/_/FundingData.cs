@@ -5,7 +5,7 @@ namespace 납
     /// <summary>
     /// Funding rate sample read from the exchange JSON; exposes the rate and its sample time.
     /// </summary>
-    internal class FundingData : 냬.냬냊
+    internal class FundingData : 냬.IFundingRecord
     {
         private int granularity;
         private double rate;

@@ -13,19 +13,19 @@ namespace 냬
     /// </summary>
     internal class FundingInfoPoller : IDisposable
     {
-        private readonly ConcurrentDictionary<string, 냬냵> items;
-        private Func<CancellationToken, 납.납낚[]?> allFundingInfoProvider;
-        private Action<냬냵, 냬냊>? fundingChanged;
+        private readonly ConcurrentDictionary<string, FundingSubscription> items;
+        private Func<CancellationToken, 납.FundingContract[]?> allFundingInfoProvider;
+        private Action<FundingSubscription, IFundingRecord>? fundingChanged;
         private readonly Timer timer;
         private readonly TimeSpan period;
 
         private int isProcessing;
 
         public FundingInfoPoller(
-            Func<CancellationToken, 납.납낚[]?> provider,
-            Action<냬냵, 냬냊>? onFundingChanged)
+            Func<CancellationToken, 납.FundingContract[]?> provider,
+            Action<FundingSubscription, IFundingRecord>? onFundingChanged)
         {
-            items = new ConcurrentDictionary<string, 냬냵>();
+            items = new ConcurrentDictionary<string, FundingSubscription>();
             allFundingInfoProvider = provider;
             fundingChanged = onFundingChanged;
             period = TimeSpan.FromSeconds(10.0);
@@ -33,7 +33,7 @@ namespace 냬
             isProcessing = 0;
         }
 
-        public void Add(냬냵 item)
+        public void Add(FundingSubscription item)
         {
             if (item == null)
             {
@@ -46,7 +46,7 @@ namespace 냬
 
         public void Remove(string symbolId)
         {
-            items.TryRemove(symbolId, out 냬냵? _);
+            items.TryRemove(symbolId, out FundingSubscription? _);
         }
 
         private void OnTimerTick(object? state)
@@ -88,7 +88,7 @@ namespace 냬
                 var fundingInfoBySymbol = fundingInfos.ToDictionary(info => info.SymbolId);
                 foreach (var keyValuePair in items)
                 {
-                    if (fundingInfoBySymbol.TryGetValue(keyValuePair.Key, out 납.납낚? fundingInfo))
+                    if (fundingInfoBySymbol.TryGetValue(keyValuePair.Key, out 납.FundingContract? fundingInfo))
                     {
                         var nextFundingTime = fundingInfo.NextFundingTime;
                         // A missing next funding time is never reported as a change.

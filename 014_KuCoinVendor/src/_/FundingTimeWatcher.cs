@@ -15,10 +15,10 @@ namespace 냬
     /// </summary>
     internal class FundingTimeWatcher : IDisposable
     {
-        private readonly ConcurrentDictionary<long, HashSet<냬냵>> itemsByTime;
+        private readonly ConcurrentDictionary<long, HashSet<FundingSubscription>> itemsByTime;
         private long? nearestTime;
-        private Func<string, CancellationToken, 납.납냄?> fundingInfoProvider;
-        private Action<냬냵, 냬냊> fundingUpdated;
+        private Func<string, CancellationToken, 납.ContractFunding?> fundingInfoProvider;
+        private Action<FundingSubscription, IFundingRecord> fundingUpdated;
         private Timer timer;
         private TimeSpan period;
 
@@ -27,10 +27,10 @@ namespace 냬
         private readonly object syncRoot = new object();
 
         public FundingTimeWatcher(
-            Func<string, CancellationToken, 납.납냄?> provider,
-            Action<냬냵, 냬냊> onFundingUpdated)
+            Func<string, CancellationToken, 납.ContractFunding?> provider,
+            Action<FundingSubscription, IFundingRecord> onFundingUpdated)
         {
-            itemsByTime = new ConcurrentDictionary<long, HashSet<냬냵>>();
+            itemsByTime = new ConcurrentDictionary<long, HashSet<FundingSubscription>>();
             nearestTime = null;
             fundingInfoProvider = provider;
             fundingUpdated = onFundingUpdated;
@@ -39,7 +39,7 @@ namespace 냬
             isProcessing = 0;
         }
 
-        public void Add(long time, 냬냵 subscription)
+        public void Add(long time, FundingSubscription subscription)
         {
             if (subscription == null)
             {
@@ -48,9 +48,9 @@ namespace 냬
 
             lock (syncRoot)
             {
-                if (!itemsByTime.TryGetValue(time, out HashSet<냬냵>? item))
+                if (!itemsByTime.TryGetValue(time, out HashSet<FundingSubscription>? item))
                 {
-                    itemsByTime[time] = new HashSet<냬냵>();
+                    itemsByTime[time] = new HashSet<FundingSubscription>();
                     itemsByTime[time].Add(subscription);
                     if (!nearestTime.HasValue || nearestTime.Value > time)
                     {
@@ -71,7 +71,7 @@ namespace 냬
         {
             lock (syncRoot)
             {
-                if (!itemsByTime.TryGetValue(time, out HashSet<냬냵>? hashSet))
+                if (!itemsByTime.TryGetValue(time, out HashSet<FundingSubscription>? hashSet))
                 {
                     return;
                 }
@@ -107,14 +107,14 @@ namespace 냬
                 bool flag = false;
                 // The bucket for the nearest time is taken before any retries, so every
                 // subscription in it gets one first try before any second try.
-                HashSet<냬냵> hashSet;
+                HashSet<FundingSubscription> hashSet;
                 lock (syncRoot)
                 {
-                    hashSet = new HashSet<냬냵>(itemsByTime[nearestTime.Value]);
+                    hashSet = new HashSet<FundingSubscription>(itemsByTime[nearestTime.Value]);
                 }
                 if (hashSet != null && hashSet.Count > 0)
                 {
-                    foreach (냬냵 item in hashSet)
+                    foreach (FundingSubscription item in hashSet)
                     {
                         if (!TryUpdate(item))
                         {
@@ -161,7 +161,7 @@ namespace 냬
             }
         }
 
-        private bool TryUpdate(냬냵 item)
+        private bool TryUpdate(FundingSubscription item)
         {
             var fundingInfo = fundingInfoProvider(item.FundingSymbol.SymbolId, CancellationToken.None);
             if (fundingInfo != null)
@@ -189,9 +189,9 @@ namespace 냬
         private void Reschedule()
         {
             var expiredKeys = new List<long>();
-            var expiredItems = new List<냬냵>();
+            var expiredItems = new List<FundingSubscription>();
             var now = Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds();
-            foreach (KeyValuePair<long, HashSet<냬냵>> keyValuePair in itemsByTime)
+            foreach (KeyValuePair<long, HashSet<FundingSubscription>> keyValuePair in itemsByTime)
             {
                 if (keyValuePair.Key <= now)
                 {
@@ -210,7 +210,7 @@ namespace 냬
                 }
             }
             nearestTime = itemsByTime.IsEmpty ? (long?)null : itemsByTime.Min(pair => pair.Key);
-            foreach (냬냵 item in expiredItems)
+            foreach (FundingSubscription item in expiredItems)
             {
                 if (item.FundingInfo.NextFundingTime.HasValue)
                 {

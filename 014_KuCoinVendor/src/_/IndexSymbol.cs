@@ -19,7 +19,7 @@ namespace 납
 
         public override double? ContractMultiplier => Underilier.ContractMultiplier;
 
-        public IndexSymbol(납낚 client) : base(client) 
+        public IndexSymbol(FundingContract client) : base(client) 
         {
         }
     }

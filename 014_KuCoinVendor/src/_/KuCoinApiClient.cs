@@ -512,7 +512,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         return before.Data ?? new();
     }
 
-    internal bool 낿(납낿 symbol, 냬.냬냾 side, out double price)
+    internal bool 낿(납낿 symbol, 냬.PositionSide side, out double price)
     {
         if (subscriptionsBySymbol.TryGetValue(symbol.SymbolId, out var value) && value.LastQuote != null)
         {

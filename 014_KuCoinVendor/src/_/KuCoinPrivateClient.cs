@@ -171,7 +171,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         낿(낿(true, a.ai.낒낮()));
     }
 
-    internal void SubscribeSymbol(납낚 request)
+    internal void SubscribeSymbol(FundingContract request)
     {
         // The request is private and batch-capable, so several symbols can share one subscription.
         var subscribeRequest = new 납납(true)

@@ -21,7 +21,7 @@ internal class PlaceOrderRequest
 
     private string remark;
 
-    private 냬냾 side;
+    private PositionSide side;
 
     private 냬냨 type;
 
@@ -79,7 +79,7 @@ internal class PlaceOrderRequest
     }
 
     [JsonProperty("side")]
-    public 냬냾 Side
+    public PositionSide Side
     {
         get
         {
@@ -235,7 +235,7 @@ internal class PlaceOrderRequest
     /// <summary>
     /// Market-style request: fixes the type, so calling a limit overload afterwards overwrites it.
     /// </summary>
-    protected void 낿(냬냾 orderSide, double quantity)
+    protected void 낿(PositionSide orderSide, double quantity)
     {
         Side = orderSide;
         Type = 냬냨.냃냋;
@@ -246,13 +246,13 @@ internal class PlaceOrderRequest
     /// Stop variant of the market request; the trigger is applied after the base fields so it is
     /// never cleared.
     /// </summary>
-    protected void 낿(냬냾 orderSide, double triggerPrice, double quantity)
+    protected void 낿(PositionSide orderSide, double triggerPrice, double quantity)
     {
         낿(orderSide, quantity);
         StopPrice = triggerPrice;
     }
 
-    protected void 낿(냬냾 orderSide, double limitPrice, double quantity, 냬냉 tif, bool isPostOnly, bool isHiddenOrder, double visibleQuantity)
+    protected void 낿(PositionSide orderSide, double limitPrice, double quantity, 냬냉 tif, bool isPostOnly, bool isHiddenOrder, double visibleQuantity)
     {
         Side = orderSide;
         Type = 냬냨.냃낟;
@@ -288,7 +288,7 @@ internal class PlaceOrderRequest
     /// <summary>
     /// Stop-limit request: runs the limit setup first, then adds the trigger price.
     /// </summary>
-    protected void 낿(냬냾 orderSide, double limitPrice, double triggerPrice, double quantity, 냬냉 tif, bool isPostOnly, bool isHiddenOrder, double visibleQuantity)
+    protected void 낿(PositionSide orderSide, double limitPrice, double triggerPrice, double quantity, 냬냉 tif, bool isPostOnly, bool isHiddenOrder, double visibleQuantity)
     {
         낿(orderSide, limitPrice, quantity, tif, isPostOnly, isHiddenOrder, visibleQuantity);
         StopPrice = triggerPrice;

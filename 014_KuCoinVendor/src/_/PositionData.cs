@@ -168,7 +168,7 @@ namespace 냬
         /// A quantity of zero or null compares false and so falls to the second side, the same as a
         /// negative quantity.
         /// </summary>
-        public 냬냾 Side => CurrentQty > 0 ? 냬냾.넊낮 : 냬냾.냃낿; // Check whether CurrentQty is greater than 0
+        public PositionSide Side => CurrentQty > 0 ? PositionSide.넊낮 : PositionSide.냃낿; // Check whether CurrentQty is greater than 0
 
         // Updates the remaining values from a change event.
         internal void Update(납.PositionChangeEvent value)

@@ -14,7 +14,7 @@ namespace 납
 
         internal override string Name => Underilier.PremiumsSymbol1M;
 
-        public PremiumIndexSymbol(납낚 client) : base(client)
+        public PremiumIndexSymbol(FundingContract client) : base(client)
         {
         }
     }

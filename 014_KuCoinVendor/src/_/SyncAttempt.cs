@@ -6,7 +6,7 @@ namespace 냬
     internal class SyncAttempt
     {
         private int attemptsNumber;
-        private readonly 냬냵 synchronizableItem;
+        private readonly FundingSubscription synchronizableItem;
         private bool isSuccess;
 
         public int AttemptsNumber
@@ -15,7 +15,7 @@ namespace 냬
             set => attemptsNumber = value;
         }
 
-        public 냬냵 SynchronizableItem => synchronizableItem;
+        public FundingSubscription SynchronizableItem => synchronizableItem;
 
         public bool IsSuccess
         {
@@ -23,7 +23,7 @@ namespace 냬
             set => isSuccess = value;
         }
 
-        public SyncAttempt(냬냵 item)
+        public SyncAttempt(FundingSubscription item)
         {
             // Two retries follow the first failed try, so each item gets three tries in all.
             AttemptsNumber = 2;

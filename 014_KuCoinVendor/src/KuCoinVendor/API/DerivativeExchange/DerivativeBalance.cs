@@ -87,7 +87,7 @@ namespace KuCoinVendor.API.DerivativeExchange
         /// Partial update: only fields that are present overwrite, and the hold balance is stored
         /// as frozen funds.
         /// </summary>
-        internal void Update(냬냌 wallet)
+        internal void Update(IAvailableBalanceChange wallet)
         {
             if (wallet.AvailableBalance.HasValue)
             {
@@ -99,7 +99,7 @@ namespace KuCoinVendor.API.DerivativeExchange
             }
             Update();
         }
-        internal void Update(냬냛 margin)
+        internal void Update(IOrderMarginChange margin)
         {
             if (margin.OrderMargin.HasValue)
             {

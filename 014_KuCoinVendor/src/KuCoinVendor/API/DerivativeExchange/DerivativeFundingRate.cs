@@ -11,7 +11,7 @@ namespace KuCoinVendor.API.DerivativeExchange
     /// Keeps the latest funding rate and the next funding time, and reports whether an update
     /// changed them.
     /// </summary>
-    internal class DerivativeFundingRate : 냬냊
+    internal class DerivativeFundingRate : IFundingRecord
     {
         private double? fundingRate;
         private DateTime? nextFundingTime;
@@ -35,7 +35,7 @@ namespace KuCoinVendor.API.DerivativeExchange
         /// Seeds from the product; a missing rate becomes 0. The next update is forced to report a
         /// change.
         /// </summary>
-        public void Update(납낚 product)
+        public void Update(FundingContract product)
         {
             fundingRate = product.FundingRate.GetValueOrDefault();
             nextFundingTime = product.NextFundingTime;
@@ -46,7 +46,7 @@ namespace KuCoinVendor.API.DerivativeExchange
         /// Returns true when the rate or time changed, or when a reseed forces it. Invalid updates
         /// are ignored.
         /// </summary>
-        public bool Update(냬냊 update)
+        public bool Update(IFundingRecord update)
         {
             if (!update.IsValid)
             {

@@ -8,8 +8,8 @@ namespace KuCoinVendor.API.DerivativeExchange
     /// </summary>
     internal abstract class DerivativeIndexPriceProduct : 납낿
     {
-        private readonly 납낚 underlier;
-        internal 납낚 Underilier
+        private readonly FundingContract underlier;
+        internal FundingContract Underilier
         {
             get
             {
@@ -27,7 +27,7 @@ namespace KuCoinVendor.API.DerivativeExchange
             }
         }
 
-        public DerivativeIndexPriceProduct(납낚 underlierProduct)
+        public DerivativeIndexPriceProduct(FundingContract underlierProduct)
         {
             underlier = underlierProduct;
         }

@@ -6,7 +6,7 @@ namespace KuCoinVendor.API.DerivativeExchange
     /// <summary>
     /// Funding-rate message; the platform-facing members map onto the raw fields.
     /// </summary>
-    internal class WSMarkPriceRespond : 냬.냬냊
+    internal class WSMarkPriceRespond : 냬.IFundingRecord
     {
         /// <summary>symbol name</summary>
         [JsonProperty("symbol")]

@@ -7,7 +7,7 @@ namespace KuCoinVendor.API.DerivativeExchange
     /// <summary>
     /// Wallet message; it exposes both the order margin and the available and hold balances.
     /// </summary>
-    internal class WSWallet : 냬냛, 냬냌
+    internal class WSWallet : IOrderMarginChange, IAvailableBalanceChange
     {
         /// <summary>Order margin of USDT-Margined Contracts / Order margin of Coin-Margined Contracts</summary>
         [JsonProperty("orderMargin")]
