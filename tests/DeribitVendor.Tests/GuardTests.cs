@@ -23,7 +23,7 @@ public sealed class GuardTests
             Assert.Fail("the program did not end");
         }
 
-        // DeribitVendor's static constructor (SignatureCheck.EnsureSigned, src/_/DeribitVendor.cs): this build's files carry no Authenticode signature.
+        // DeribitVendor's static constructor (SignatureCheck.EnsureSigned, src/_/DeribitVendorBase.cs): this build's files carry no Authenticode signature.
         Assert.True(child.ExitCode == 0, await error);
         Assert.DoesNotContain(Program.ListedText, await output);
     }
