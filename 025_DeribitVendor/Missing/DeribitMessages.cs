@@ -1,6 +1,6 @@
 // The market-data models of the Deribit client, written from their callers (DeribitWebSocketApi, DeribitApiClient,
 // DeribitMarketDataVendor). Field names are those of the exchange's public API. The reply envelope is the part's
-// JsonRpcMessage/JsonRpcResult (aliases DeribitResponse, DeribitResponse, DeribitErrorResponse; DeribitRpcResult in Obfuscated.cs), its error the
+// JsonRpcMessage/JsonRpcResult (aliases DeribitResponse, DeribitErrorResponse; DeribitRpcResult in DeribitClientTypes.cs), its error the
 // part's JsonRpcError (alias DeribitError); the envelope keys the part's reader finds through its hidden string table are
 // read here through the same accessors. The request, instrument, quote, ticker, bars, option series
 // and book are the part's Entities/Request, Entities/Instrument, Entities/QuoteMessage, Entities/Ticker, API/Candles, Common/OptionsChain and
