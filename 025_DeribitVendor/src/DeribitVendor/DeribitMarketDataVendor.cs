@@ -517,63 +517,63 @@ namespace DeribitVendor
                     DateTime dateTime = ((historyAggregationTime.Period.BasePeriod >= BasePeriod.Day) ? requestParameters.FromTime.AddTicks(-historyAggregationTime.Period.Ticks) : requestParameters.FromTime);
                     long startTimestamp = new DateTimeOffset(dateTime).ToUnixTimeMilliseconds();
                     string resolution = DeribitConverter.ToResolution(historyAggregationTime.Period);
-                    DateTime dateTime3 = requestParameters.ToTime;
+                    DateTime pageEnd = requestParameters.ToTime;
                     bool hasMorePages = true;
                     while (hasMorePages)
                     {
                         // The loop repeats only when a page added bars; an empty or filtered-out
                         // page ends it.
                         hasMorePages = false;
-                        List<IHistoryItem> list2 = new List<IHistoryItem>();
-                        long endTimestamp = new DateTimeOffset(dateTime3).ToUnixTimeMilliseconds();
-                        DeribitChartResult historyResult2 = this.client.GetChartData(requestParameters.SymbolId, resolution, startTimestamp, endTimestamp, requestParameters.CancellationToken, out error);
+                        List<IHistoryItem> pageBars = new List<IHistoryItem>();
+                        long endTimestamp = new DateTimeOffset(pageEnd).ToUnixTimeMilliseconds();
+                        DeribitChartResult chartPage = this.client.GetChartData(requestParameters.SymbolId, resolution, startTimestamp, endTimestamp, requestParameters.CancellationToken, out error);
                         if (error != null)
                         {
                             base.SendMessage(MessageDealTicket.CreateRefuseDealTicket(a.j.낒냇() + error.Message));
                             return list;
                         }
 
-                        if (historyResult2 == null || historyResult2.NoData)
+                        if (chartPage == null || chartPage.NoData)
                         {
                             break;
                         }
 
-                        if (historyResult2.IsSuccess)
+                        if (chartPage.IsSuccess)
                         {
-                            for (int i = 0; i < historyResult2.Count; i++)
+                            for (int i = 0; i < chartPage.Count; i++)
                             {
-                                long barTicks = DateTimeOffset.FromUnixTimeMilliseconds(historyResult2.Ticks[i]).Ticks;
+                                long barTicks = DateTimeOffset.FromUnixTimeMilliseconds(chartPage.Ticks[i]).Ticks;
                                 // Bars outside FromTime to ToTime, both ends inclusive, are
                                 // dropped.
                                 if (requestParameters.FromTime.Ticks <= barTicks && requestParameters.ToTime.Ticks >= barTicks)
                                 {
-                                    list2.Add(new HistoryItemBar
+                                    pageBars.Add(new HistoryItemBar
                                     {
-                                        Open = (double)historyResult2.Open[i],
-                                        High = (double)historyResult2.High[i],
-                                        Low = (double)historyResult2.Low[i],
-                                        Close = (double)historyResult2.Close[i],
+                                        Open = (double)chartPage.Open[i],
+                                        High = (double)chartPage.High[i],
+                                        Low = (double)chartPage.Low[i],
+                                        Close = (double)chartPage.Close[i],
                                         TicksLeft = barTicks,
-                                        Volume = (double)historyResult2.Cost[i]
+                                        Volume = (double)chartPage.Cost[i]
                                     });
                                 }
                             }
                         }
 
-                        if (list2.Count > 0)
+                        if (pageBars.Count > 0)
                         {
                             // The next page ends one period before the earliest bar received, e.g.
                             // for 1h bars with the earliest at 10:00 the next request ends at
                             // 09:00.
-                            dateTime3 = new DateTime(list2[0].TicksLeft - historyAggregationTime.Period.Ticks, DateTimeKind.Utc);
+                            pageEnd = new DateTime(pageBars[0].TicksLeft - historyAggregationTime.Period.Ticks, DateTimeKind.Utc);
                             // Each earlier page goes in front so the final list stays in ascending
                             // order.
-                            list.InsertRange(0, list2);
+                            list.InsertRange(0, pageBars);
                             hasMorePages = true;
                         }
 
                         // Stops once the window end has moved to or before FromTime.
-                        if (requestParameters.FromTime >= dateTime3)
+                        if (requestParameters.FromTime >= pageEnd)
                         {
                             break;
                         }
