@@ -28,8 +28,8 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
     private readonly string apiPassphrase;
     private readonly bool hasCredentials;
 
-    private readonly IDictionary<string, 납낗> subscriptionsBySymbol;
-    private readonly IDictionary<string, 납낗> subscriptionsByTopic;
+    private readonly IDictionary<string, SymbolSubscription> subscriptionsBySymbol;
+    private readonly IDictionary<string, SymbolSubscription> subscriptionsByTopic;
 
     private readonly 냬.냬냜 publicSocket;
     private readonly 냬.냬냜 privateSocket;
@@ -235,8 +235,8 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         냒냢 = new();
         publicSocket = new(1, 300, true, this);
         privateSocket = new(1, 300, false, this);
-        subscriptionsBySymbol = new Dictionary<string, 납낗>();
-        subscriptionsByTopic = new Dictionary<string, 납낗>();
+        subscriptionsBySymbol = new Dictionary<string, SymbolSubscription>();
+        subscriptionsByTopic = new Dictionary<string, SymbolSubscription>();
         냒널 = new();
         // Null properties are left out both when serializing request bodies and when reading
         // responses.
@@ -323,25 +323,25 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
     #endregion
     #region Subscriptions
 
-    internal void 낿(납낿 symbol)
+    internal void 낿(ApiSymbol symbol)
         => 낿(symbol, 냬.냬넇.넊냙, true, true);
 
-    internal void 낒(납낿 symbol)
+    internal void 낒(ApiSymbol symbol)
         => 낿(symbol, 냬.냬넇.넊넅, true, true);
 
-    internal void 낭(납낿 symbol)
+    internal void 낭(ApiSymbol symbol)
         => 낿(symbol, 냬.냬넇.넊낞, true, true);
 
-    internal void 넌(납낿 symbol)
+    internal void 넌(ApiSymbol symbol)
         => 낿(symbol, 냬.냬넇.넊냙, false, true);
 
-    internal void 냶(납낿 symbol)
+    internal void 냶(ApiSymbol symbol)
         => 낿(symbol, 냬.냬넇.넊넅, false, true);
 
-    internal void 냎(납낿 symbol)
+    internal void 냎(ApiSymbol symbol)
         => 낿(symbol, 냬.냬넇.넊낞, false, true);
 
-    protected void 낿(납낿 symbol, 냬.냬넇 type, bool subscribe, bool cascade = true)
+    protected void 낿(ApiSymbol symbol, 냬.냬넇 type, bool subscribe, bool cascade = true)
     {
         // An entry is created and its level 2 handlers are attached even when this call is an
         // unsubscribe for an unknown symbol. The early return below then leaves that empty entry
@@ -403,7 +403,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         }
     }
 
-    protected virtual void 낿(납낗 subscription, 납낿 symbol, 냬.냬넇 type, bool subscribe)
+    protected virtual void 낿(SymbolSubscription subscription, ApiSymbol symbol, 냬.냬넇 type, bool subscribe)
     {
         var values = 낿(symbol, type, subscribe);
 
@@ -425,7 +425,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
     /// The base class supports no type. Each subclass must override this for every type it accepts,
     /// or subscribing throws.
     /// </summary>
-    protected virtual 납납 낿(납낿 symbol, 냬.냬넇 type, bool subscribe) => throw new ArgumentOutOfRangeException($"{a.ai.냢()}{type}");
+    protected virtual 납납 낿(ApiSymbol symbol, 냬.냬넇 type, bool subscribe) => throw new ArgumentOutOfRangeException($"{a.ai.냢()}{type}");
 
     protected virtual void 낒()
     {
@@ -441,11 +441,11 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         IsBatchSupported = false,
     };
 
-    internal virtual void 낿(납낗 subscription, 냬.냬넇 type)
+    internal virtual void 낿(SymbolSubscription subscription, 냬.냬넇 type)
     {
     }
 
-    internal virtual void 낒(납낗 subscription, 냬.냬넇 type)
+    internal virtual void 낒(SymbolSubscription subscription, 냬.냬넇 type)
     {
     }
 
@@ -453,14 +453,14 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     #region Data
 
-    internal virtual FuturesCandle[] 낿(납낿 symbol, 냬.냬냃 period, DateTime from, DateTime to, CancellationToken token,
+    internal virtual FuturesCandle[] 낿(ApiSymbol symbol, 냬.냬냃 period, DateTime from, DateTime to, CancellationToken token,
         out string error)
     {
         error = a.ai.냙();
         return null;
     }
 
-    internal virtual 납낷[] 낿(납낿 symbol, DateTime from, DateTime to, CancellationToken token, out string error)
+    internal virtual 납낷[] 낿(ApiSymbol symbol, DateTime from, DateTime to, CancellationToken token, out string error)
     {
         error = a.ai.냙();
         return null;
@@ -487,7 +487,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         return 낒(orderId, token);
     }
 
-    public virtual OrderBookSnapshot 낿(납낿 symbol, CancellationToken token, out string error)
+    public virtual OrderBookSnapshot 낿(ApiSymbol symbol, CancellationToken token, out string error)
     {
         error = a.ai.냙();
         return null;
@@ -495,7 +495,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     public 납냂 낿(CancellationToken token, bool isPublic, out string error)
     {
-        납냀<납냂> before;
+        ApiResult<납냂> before;
 
         if (isPublic)
         {
@@ -512,7 +512,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         return before.Data ?? new();
     }
 
-    internal bool 낿(납낿 symbol, 냬.PositionSide side, out double price)
+    internal bool 낿(ApiSymbol symbol, 냬.PositionSide side, out double price)
     {
         if (subscriptionsBySymbol.TryGetValue(symbol.SymbolId, out var value) && value.LastQuote != null)
         {
@@ -526,7 +526,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         return false;
     }
 
-    internal bool 낿(납낿 symbol, out double price)
+    internal bool 낿(ApiSymbol symbol, out double price)
     {
         if (subscriptionsBySymbol.TryGetValue(symbol.SymbolId, out var value) && value.Mark != null)
         {
@@ -592,7 +592,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
         }
     }
 
-    protected virtual void 낿(납낗 subscription, string topic, string subject, JObject message)
+    protected virtual void 낿(SymbolSubscription subscription, string topic, string subject, JObject message)
     {
         if (subject == 냒냏.LastTradeSubjectName)
         {
@@ -674,12 +674,12 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
     {
     }
 
-    private void OnLevel2Item(납낿 symbol, OrderBookLevel item)
+    private void OnLevel2Item(ApiSymbol symbol, OrderBookLevel item)
     {
         level2ItemHandler?.Invoke(symbol, item);
     }
 
-    private void OnLevel2Update(납낿 symbol,
+    private void OnLevel2Update(ApiSymbol symbol,
         IEnumerable<OrderBookLevel> bids, IEnumerable<OrderBookLevel> asks)
     {
         level2UpdateHandler?.Invoke(symbol, bids, asks);
@@ -696,7 +696,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     /// <param name="url">url.</param>
     /// <param name="token">Token to cancel operation.</param>
-    protected 납냀<T> 낿<T>(string url, CancellationToken token, bool retryOnRateLimit = false)
+    protected ApiResult<T> 낿<T>(string url, CancellationToken token, bool retryOnRateLimit = false)
         => Send<T>(() =>
         {
             // ResponseHeadersRead returns once the headers arrive. Send then reads the body as a
@@ -706,7 +706,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     /// <param name="body">Message body.</param>
     /// <param name="token">Token to cancel operation.</param>
-    protected 납냀<T> 낿<T>(string url, object? body, CancellationToken token)
+    protected ApiResult<T> 낿<T>(string url, object? body, CancellationToken token)
         => Send<T>(() =>
         {
             // A null body is sent as an empty JSON object rather than no content.
@@ -719,7 +719,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     /// <param name="url">url.</param>
     /// <param name="token">Token to cancel operation.</param>
-    protected 납냀<T> 낭<T>(string url, CancellationToken token)
+    protected ApiResult<T> 낭<T>(string url, CancellationToken token)
         => Send<T>(() =>
         {
             using var before = CreateSignedClient(url, HttpMethod.Get);
@@ -729,7 +729,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     /// <param name="body">Message body.</param>
     /// <param name="token">Token to cancel operation.</param>
-    protected 납냀<T> 낿<T>(string url, object? body, CancellationToken token, 냬.냬낫? partner = null)
+    protected ApiResult<T> 낿<T>(string url, object? body, CancellationToken token, 냬.냬낫? partner = null)
         => Send<T>(() =>
         {
             body ??= new { };
@@ -746,7 +746,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     /// <param name="url">url.</param>
     /// <param name="token">Token to cancel operation.</param>
-    protected 납냀<T> 넌<T>(string url, CancellationToken token)
+    protected ApiResult<T> 넌<T>(string url, CancellationToken token)
         => Send<T>(() =>
         {
             using var before = CreateSignedClient(url, HttpMethod.Delete);
@@ -754,7 +754,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
             return before.DeleteAsync(url, token)?.Result;
         }, token);
 
-    private 납냀<T> Send<T>(Func<HttpResponseMessage?>? request,
+    private ApiResult<T> Send<T>(Func<HttpResponseMessage?>? request,
         CancellationToken token, bool retryOnRateLimit = false)
     {
         try
@@ -773,7 +773,7 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
             using var after = before.Content.ReadAsStreamAsync().Result;
             using var result = new StreamReader(after);
             using var after1 = new JsonTextReader(result);
-            var deserialize = serializer.Deserialize<납냀<T>>(after1);
+            var deserialize = serializer.Deserialize<ApiResult<T>>(after1);
 
             return deserialize;
         }
@@ -901,14 +901,14 @@ internal abstract class KuCoinApiClient : 냬.냬냧, 냬.냬넑
 
     protected virtual 냬.냬냅 낒(JObject message) => default;
 
-    private void AttachLevel2(납낗 subscription)
+    private void AttachLevel2(SymbolSubscription subscription)
     {
         subscription.Level2Builder.낿(OnLevel2Update);
         subscription.Level2Builder.낿(OnLevel2Item);
         subscription.Level2Builder.낿(OnLevel2Message);
     }
 
-    private void DetachLevel2(납낗 subscription)
+    private void DetachLevel2(SymbolSubscription subscription)
     {
         subscription.Level2Builder.낒(OnLevel2Update);
         subscription.Level2Builder.낒(OnLevel2Item);

@@ -20,7 +20,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
 
     internal 냬낧 GetSymbolDetails(string symbolId, CancellationToken cancellationToken, out string message)
     {
-        납냀<냬낧> result = 낭<냬낧>(냒냏.RestAPI + a.ai.낒나() + symbolId, cancellationToken);
+        ApiResult<냬낧> result = 낭<냬낧>(냒냏.RestAPI + a.ai.낒나() + symbolId, cancellationToken);
         message = result.FormattedMessage;
         // When no data comes back this returns an empty instance, not null. Callers must check the
         // message to tell a failure from a real result.

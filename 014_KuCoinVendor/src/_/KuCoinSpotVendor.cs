@@ -211,7 +211,7 @@ namespace 납 {
             // error.
             var 결과 = TradingOperationResult.CreateError(parameters.RequestId, a.ai.낒냂());
 
-            if (!this.낿(parameters.SymbolId, out 납낿 심볼))
+            if (!this.낿(parameters.SymbolId, out ApiSymbol 심볼))
                 return 결과;
 
             bool 마진여부 = false;
@@ -617,7 +617,7 @@ namespace 납 {
             return null;
         }
 
-        double? 납넎.낿(납낿 심볼, string 코인, 냬.냬냦 마진모드, OrderRequestParameters 파라미터)
+        double? 납넎.낿(ApiSymbol 심볼, string 코인, 냬.냬냦 마진모드, OrderRequestParameters 파라미터)
         {
             // Margin mode zero reads the spot balance, any other mode reads the margin balance;
             // null means no balance is known for that coin.
@@ -629,7 +629,7 @@ namespace 납 {
             return null;
         }
 
-        bool 납냤.낿(납낿 심볼)
+        bool 납냤.낿(ApiSymbol 심볼)
         {
             if (this.SupportMarginTrading)
             {

@@ -20,7 +20,7 @@ namespace 납
         #endregion 필드
 
         public abstract bool 냎(String value);
-        public abstract bool 낿(string symbolId, out 납낿 symbol);
+        public abstract bool 낿(string symbolId, out ApiSymbol symbol);
 
         internal bool IsConnected
         {
@@ -297,7 +297,7 @@ namespace 납
             => null;
         #endregion
 
-        private void 낿(납낿 symbol, 납낷 trade)
+        private void 낿(ApiSymbol symbol, 납낷 trade)
         {
             var last
             = new Last(symbol.SymbolId
@@ -318,10 +318,10 @@ namespace 납
             PushMessage(last);
         }
 
-        private void 낿(납낿 symbol, 냬낞 ticker)
+        private void 낿(ApiSymbol symbol, 냬낞 ticker)
             => PushMessage(new Quote(symbol.SymbolId, ticker.BestBid.Value, ticker.BestBidSize.Value, ticker.BestAsk.Value, ticker.BestAskSize.Value, ticker.Time));
 
-        private void 낿(납낿 symbol, 냬냅 stats, bool updateLast)
+        private void 낿(ApiSymbol symbol, 냬냅 stats, bool updateLast)
         {
             var dayBar = new DayBar(
                 symbol.SymbolId, 
@@ -356,10 +356,10 @@ namespace 납
         private void OnError(String text)
             => PushMessage(MessageDealTicket.CreateRefuseDealTicket(text));
 
-        private void 낿(납낿 symbol, OrderBookLevel level)
+        private void 낿(ApiSymbol symbol, OrderBookLevel level)
             => PushMessage(CreateLevel2Quote(symbol, level, 냬냻.낿(level.Side)));
 
-        private void 낿(납낿 symbol, IEnumerable<OrderBookLevel> asks, IEnumerable<OrderBookLevel> bids)
+        private void 낿(ApiSymbol symbol, IEnumerable<OrderBookLevel> asks, IEnumerable<OrderBookLevel> bids)
         {
             var quote = new DOMQuote(symbol.SymbolId, Core.Instance.TimeUtils.DateTimeUtcNow)
             {
@@ -615,7 +615,7 @@ namespace 납
 
 		#region 공통
 
-		private Level2Quote CreateLevel2Quote(납낿 symbol, OrderBookLevel level
+		private Level2Quote CreateLevel2Quote(ApiSymbol symbol, OrderBookLevel level
 		, QuotePriceType priceType
 		)
             => new Level2Quote(priceType, symbol.SymbolId, $"{level.Price}{(priceType == QuotePriceType.Ask ? "5" : "3")}", level.Price.Value, level.Size.Value, Core.Instance.TimeUtils.DateTimeUtcNow) { Closed = level.Size == 0 };

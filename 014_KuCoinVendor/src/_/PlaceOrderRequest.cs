@@ -11,7 +11,7 @@ namespace 납;
 /// </summary>
 internal class PlaceOrderRequest
 {
-    private readonly 납낿 symbol;
+    private readonly ApiSymbol symbol;
 
     /// <summary>
     /// Generated once per instance, so resending the same request object reuses the same client id,
@@ -225,7 +225,7 @@ internal class PlaceOrderRequest
         }
     }
 
-    protected PlaceOrderRequest(납낿 symbol)
+    protected PlaceOrderRequest(ApiSymbol symbol)
     {
         this.symbol = symbol;
         // A random GUID string gives each request a client order id that is unique in practice.

@@ -6,7 +6,7 @@ namespace KuCoinVendor.API.DerivativeExchange
     /// <summary>
     /// Product priced from an index, using its underlier's index tick size.
     /// </summary>
-    internal abstract class DerivativeIndexPriceProduct : 납낿
+    internal abstract class DerivativeIndexPriceProduct : ApiSymbol
     {
         private readonly FundingContract underlier;
         internal FundingContract Underilier
