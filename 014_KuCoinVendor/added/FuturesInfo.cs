@@ -13,9 +13,8 @@ global using AccountType = KuCoinVendor.Internal.AccountKind;
 global using OrderBase = KuCoinVendor.Api.OrderRequestBase;
 global using KuCoinOrderSide = KuCoinVendor.Internal.SideCode;
 global using KuCoinOrderType = KuCoinVendor.Internal.OrderKind;
-// The base of the part's order replies 납.OrderReplyBase (src/_/OrderReplyBase.cs) under its hidden names: the order message base, its type
-// and time in force.
-global using 냬낮 = KuCoinVendor.Api.OrderRequestBase;
+// The type and time in force of the part's order replies (src/_/OrderReplyBase.cs, on the order message base OrderRequestBase) under their
+// hidden names.
 global using 냬냨 = KuCoinVendor.Internal.OrderKind;
 global using 냬냉 = KuCoinVendor.Internal.OrderTimeInForce;
 

@@ -8,7 +8,7 @@ namespace 납;
 /// Base for regular orders read from the order endpoints. Subclasses decide IsFilled and may change
 /// IsCancelled.
 /// </summary>
-internal abstract class OrderReplyBase : 냬낮
+internal abstract class OrderReplyBase : global::KuCoinVendor.Api.OrderRequestBase
 {
     [JsonProperty("id")]
     internal string 냾냟;

@@ -7,7 +7,7 @@ namespace 납;
 /// <summary>
 /// A stop order read from the stop-order endpoint; it always reports itself as a stop order.
 /// </summary>
-internal class StopOrderInfo : 냬낮
+internal class StopOrderInfo : global::KuCoinVendor.Api.OrderRequestBase
 {
     [JsonProperty("orderId")]
     internal string 냾낽;
