@@ -1,5 +1,4 @@
 global using ClientSettings = CryptoComVendor.Protocol.V2.ClientSettings;
-global using 넌냺 = CryptoComVendor.Protocol.V2.ClientSettings;
 using System.Net.Http;
 using System.Security.Cryptography.X509Certificates;
 using CryptoComVendor.Api.Connection;

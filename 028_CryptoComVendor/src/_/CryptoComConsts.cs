@@ -21,21 +21,21 @@ namespace 넌
         /// <summary>
         /// Each settings object is built once, at type initialization, and shared by every caller.
         /// </summary>
-        private static readonly 넌냺 sandboxSpotClientSettings = new 넌냺(a.o.냎(), a.o.낰(), a.o.낣());
+        private static readonly ClientSettings sandboxSpotClientSettings = new ClientSettings(a.o.냎(), a.o.낰(), a.o.낣());
 
-        private static readonly 넌냺 productionSpotClientSettings = new 넌냺(a.o.냯(), a.o.냬(), a.o.납());
+        private static readonly ClientSettings productionSpotClientSettings = new ClientSettings(a.o.냯(), a.o.냬(), a.o.납());
 
-        private static readonly 넌냺 sandboxDerivativeClientSettings = new 넌냺(a.o.낷(), a.o.냂(), a.o.낤());
+        private static readonly ClientSettings sandboxDerivativeClientSettings = new ClientSettings(a.o.낷(), a.o.냂(), a.o.낤());
 
-        private static readonly 넌냺 productionDerivativeClientSettings = new 넌냺(a.o.냭(), a.o.너(), a.o.난());
+        private static readonly ClientSettings productionDerivativeClientSettings = new ClientSettings(a.o.냭(), a.o.너(), a.o.난());
 
-        internal static 넌냺 SandboxSpotClientSettings => sandboxSpotClientSettings;
+        internal static ClientSettings SandboxSpotClientSettings => sandboxSpotClientSettings;
 
-        internal static 넌냺 ProductionSpotClientSettings => productionSpotClientSettings;
+        internal static ClientSettings ProductionSpotClientSettings => productionSpotClientSettings;
 
-        internal static 넌냺 SandboxDerivativeClientSettings => sandboxDerivativeClientSettings;
+        internal static ClientSettings SandboxDerivativeClientSettings => sandboxDerivativeClientSettings;
 
-        internal static 넌냺 ProductionDerivativeClientSettings => productionDerivativeClientSettings;
+        internal static ClientSettings ProductionDerivativeClientSettings => productionDerivativeClientSettings;
 
         /// <summary>
         /// This value is the stored settings key. Changing it would orphan API keys that were

@@ -23,7 +23,7 @@ namespace 넌
     {
         protected readonly HttpClient httpClient;
         private readonly Newtonsoft.Json.JsonSerializer jsonSerializer;
-        protected readonly 넌냺 settings;
+        protected readonly ClientSettings settings;
         protected readonly 넌냈 marketDataWebsocket;
         protected readonly 넌냈 userApiWebsocket;
         protected readonly IDictionary<long, 넌냳> pendingRequests; // Request Id / Request
@@ -44,7 +44,7 @@ namespace 넌
         internal virtual bool IsConnected => this.marketDataWebsocket.IsConnected && (!UseUserAPIWebsocket || this.userApiWebsocket.IsConnected);
         public TimeSpan RoundTripTime { get => this.roundTripTime; private set => this.roundTripTime = value; }
 
-        public ExchangeApiClientBase(넌냺 settings)
+        public ExchangeApiClientBase(ClientSettings settings)
         {
             this.settings = settings;
             this.pendingRequests = new Dictionary<long, 넌냳>();
@@ -55,7 +55,7 @@ namespace 넌
             this.marketDataWebsocket = new 넌냈(settings.MarketDataWebsoket);
             this.marketDataWebsocket.낿(new Action<string, Newtonsoft.Json.Linq.JObject>(this.OnMarketDataMessage));
         }
-        public ExchangeApiClientBase(string apiKey, string apiSecret, 넌냺 settings) : this(settings)
+        public ExchangeApiClientBase(string apiKey, string apiSecret, ClientSettings settings) : this(settings)
         {
             this.apiKey = apiKey;
             this.apiSecret = apiSecret;
