@@ -2,7 +2,7 @@ namespace KuCoinVendor.API.DerivativeExchange
 {
     using Newtonsoft.Json;
     using Newtonsoft.Json.Linq;
-    using 납 = 납.OrderBookLevel;
+    using OrderBookLevel = 납.OrderBookLevel;
     using 냬냳 = 냬.냬냳;
     using Level2Change = 냬.Level2Change;
 
@@ -33,7 +33,7 @@ namespace KuCoinVendor.API.DerivativeExchange
 
                 // Price and size use the invariant culture so a decimal point parses the same on
                 // every machine locale.
-                svalue.Item = new 납()
+                svalue.Item = new OrderBookLevel()
                 {
                     Price = double.Parse(values[0], System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture),
                     Sequence = svalue.Seqence,
