@@ -39,12 +39,3 @@ namespace 냭
 // Namespaces src/_/WooXUnofficial.cs imports and no file fills (it calls no type of them).
 namespace Utils.Common.Logging { }
 namespace Utils.Common.Storage { }
-
-namespace 낤
-{
-    /// <summary>The exchange's fractional timestamps (Unix seconds with their fraction) as UTC times.</summary>
-    internal static class 낤낓
-    {
-        internal static System.DateTime? 낿(double? timestamp) => WooXVendor.TimeConverter.FromTimestamp(timestamp);
-    }
-}

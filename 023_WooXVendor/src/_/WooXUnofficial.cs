@@ -273,11 +273,11 @@ namespace 냭
         /// </summary>
         [JsonProperty("created_time")]
         internal double? createdTimestamp;
-        public DateTime? CreatedTime { get => 낤.낤낓.낿(createdTimestamp); }
+        public DateTime? CreatedTime { get => TimeConverter.FromTimestamp(createdTimestamp); }
 
         [JsonProperty("updated_time")]
         internal double? updatedTimestamp;
-        public DateTime? UpdatedTime { get => 낤.낤낓.낿(updatedTimestamp); }
+        public DateTime? UpdatedTime { get => TimeConverter.FromTimestamp(updatedTimestamp); }
         #endregion
     }
     internal class WooXTrade : IWooXExecution
@@ -326,7 +326,7 @@ namespace 냭
         /// Built from the raw executed_timestamp on every read. It is null when that field is
         /// absent, provided 낿 maps null to null.
         /// </summary>
-        public DateTime? Time { get => 낤.낤낓.낿(executedTimestamp); }
+        public DateTime? Time { get => TimeConverter.FromTimestamp(executedTimestamp); }
         /// <summary>
         /// Hides the base member with new and always returns null, because a trade record has no
         /// order type of its own.
