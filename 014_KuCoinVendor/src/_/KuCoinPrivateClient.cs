@@ -27,7 +27,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         return result.Data ?? new 냬낧();
     }
 
-    internal 납넑[] GetOrderHistory(CancellationToken cancellationToken,
+    internal Order[] GetOrderHistory(CancellationToken cancellationToken,
         out string message)
     {
         const int pageSize = 500;
@@ -35,7 +35,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         // error on a middle page is lost if a later page succeeds.
         var lastMessage = string.Empty;
 
-        var orders = 낿<납넑>(currentPage =>
+        var orders = 낿<Order>(currentPage =>
         {
             // This runs before every page request, not once per call, so a long history makes one
             // call here per page.
@@ -45,7 +45,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
                           a.ai.낭냤() + currentPage +
                           a.ai.낭냡() + pageSize;
 
-            var tuple = 낭<Page<납넑>>(apiPath, cancellationToken);
+            var tuple = 낭<Page<Order>>(apiPath, cancellationToken);
             lastMessage = tuple.FormattedMessage;
             return tuple.Data;
         }, pageSize, cancellationToken);
@@ -54,7 +54,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         return orders;
     }
 
-    internal 납넑[] GetOrderHistory(DateTime since,
+    internal Order[] GetOrderHistory(DateTime since,
         DateTime until,
         CancellationToken cancellationToken,
         out string message)
@@ -62,7 +62,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         const int pageSize = 500;
         var lastMessage = string.Empty;
 
-        var orders = 낿<납넑>(currentPage =>
+        var orders = 낿<Order>(currentPage =>
         {
             var apiPath = 냒냏.RestAPI + a.ai.낭냕() +
                           a.ai.낭냤() + currentPage +
@@ -71,7 +71,7 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
                           a.ai.낭냤() + currentPage +
                           a.ai.낭냡() + pageSize;
 
-            var tuple = 낭<Page<납넑>>(apiPath, cancellationToken);
+            var tuple = 낭<Page<Order>>(apiPath, cancellationToken);
             lastMessage = tuple.FormattedMessage;
             return tuple.Data;
         }, pageSize, cancellationToken);
@@ -80,19 +80,19 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         return orders;
     }
 
-    internal 납넑[] GetOrders(CancellationToken cancellationToken,
+    internal Order[] GetOrders(CancellationToken cancellationToken,
         out string message)
     {
         const int pageSize = 500;
         var lastMessage = string.Empty;
 
-        var orders = 낿<납넑>(currentPage =>
+        var orders = 낿<Order>(currentPage =>
         {
             var apiPath = 냒냏.RestAPI + a.ai.낭넄() +
                           a.ai.낭냮() + currentPage +
                           a.ai.낭냡() + pageSize;
 
-            var tuple = 낭<Page<납넑>>(apiPath, cancellationToken);
+            var tuple = 낭<Page<Order>>(apiPath, cancellationToken);
             lastMessage = tuple.FormattedMessage;
             return tuple.Data;
         }, pageSize, cancellationToken);
@@ -109,10 +109,10 @@ internal class KuCoinPrivateClient(string apiKey, string apiSecret, string passp
         return tuple.Data ?? Array.Empty<냬넅>();
     }
 
-    internal 납넑 GetOrder(string orderId,
+    internal Order GetOrder(string orderId,
         CancellationToken cancellationToken, out string message)
     {
-        var result = 낭<납넑>(냒냏.RestAPI + a.ai.넅() + orderId, cancellationToken);
+        var result = 낭<Order>(냒냏.RestAPI + a.ai.넅() + orderId, cancellationToken);
         message = result.FormattedMessage;
         // Unlike the other single-item fetches, this can return null when the response has no
         // data.
