@@ -71,7 +71,7 @@ internal static class FuturesTradingJoin
     }
 
     /// <summary>Puts the reduce-only choice into an order's settings, replacing one already there.</summary>
-    public static IList<SettingItem> AddOrUpdate(this IList<SettingItem> items, int sortIndex, 낙.낙낖 mode)
+    public static IList<SettingItem> AddOrUpdate(this IList<SettingItem> items, int sortIndex, 낙.ReduceOnlyMode mode)
     {
         foreach (var item in items.Where(i => i.Name is "2" or "3").ToList())
             items.Remove(item);
@@ -84,5 +84,5 @@ internal static class FuturesTradingJoin
 internal static class BinanceOrderParameters
 {
     /// <summary>The order only reduces (closes) a position.</summary>
-    public const 낙.낙낖 ReduceOnly = 낙.낙낖.낒냰낲;
+    public const 낙.ReduceOnlyMode ReduceOnly = 낙.ReduceOnlyMode.낒냰낲;
 }

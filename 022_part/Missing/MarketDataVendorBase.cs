@@ -59,7 +59,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
         {
             var quoteQPDMask = QClientProvidedData.Quote | QClientProvidedData.Level2 | QClientProvidedData.DayBar | QClientProvidedData.VolumeAnalysis;
             // Realtime trades are taken from the external vendor only when the settings select it.
-            if (this.Context.Settings.RealtimeTradesSource == 낙.낙냦.낒냰낻)
+            if (this.Context.Settings.RealtimeTradesSource == 낙.RealtimeTradesSource.낒냰낻)
                 quoteQPDMask |= QClientProvidedData.Last;
             // A failure of the external vendor does not fail the connection; it is only reported.
             var cr = this.ExternalMarketDataVendor.Connect(parameters, external => external.FeedName == this.Context.Settings.FeedName, quoteQPDMask);

@@ -6,5 +6,5 @@ internal interface 낙냏<T>
     /// <summary>Whether it loads symbol by symbol (handing each symbol's part to the request's callback).</summary>
     bool AllowSingleSymbolLoading { get; }
 
-    IEnumerable<T> 낿(낙넋 request);
+    IEnumerable<T> 낿(BinanceHistoryLoadingParameters request);
 }

@@ -16,7 +16,7 @@ internal static class 낙냽
     // others' setting names are hidden strings absent from the sources (markers made from the reader's name).
 
     /// <summary>Open or reduce-only (the reduce-only radio).</summary>
-    public static 낙낖 낭(IList<SettingItem> additionalParameters) => additionalParameters?.GetReduceOnly() ?? 0;
+    public static ReduceOnlyMode 낭(IList<SettingItem> additionalParameters) => additionalParameters?.GetReduceOnly() ?? 0;
 
     /// <summary>The price a stop triggers on (last or mark price).</summary>
     public static string 넌(IList<SettingItem> additionalParameters) => additionalParameters?.GetTriggerPrice();

@@ -190,7 +190,7 @@ public sealed class MarginTests
         Assert.Contains("GET /sapi/v1/margin/myTrades", fixture.Server.Requests);
     }
 
-    // Auto-borrowing (the margin factory MarginMessageFactory asks its calculator 낙나): a sell of more BTC than the account holds goes with the
+    // Auto-borrowing (the margin factory MarginMessageFactory asks its calculator MarginBalanceCalculator): a sell of more BTC than the account holds goes with the
     // borrowing side effect, and the exchange lends what the order lacks.
     [Fact]
     public void Auto_borrowing_borrows_what_a_margin_order_lacks()

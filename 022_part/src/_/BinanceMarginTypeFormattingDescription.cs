@@ -3,11 +3,11 @@ namespace 낙
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.BusinessLayer.Integration;
 
-    internal class BinanceMarginTypeFormattingDescription(낙낖 value) : FormattingDescription<낙낖>(value)
+    internal class BinanceMarginTypeFormattingDescription(ReduceOnlyMode value) : FormattingDescription<ReduceOnlyMode>(value)
     {
         /// <summary>
         /// One enum value shows nothing; every other value shows the same fixed text.
         /// </summary>
-        protected override string FormatValue(낙낖 value) => value == 낙낖.낒냰낡 ? null : a.co.낒낵();
+        protected override string FormatValue(ReduceOnlyMode value) => value == ReduceOnlyMode.낒냰낡 ? null : a.co.낒낵();
     }
 }

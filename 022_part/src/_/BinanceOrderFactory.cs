@@ -148,7 +148,7 @@ namespace 낗
                         SortIndex = 205,
                         DataType = ComparingType.Integer,
                         Value = brebrielement.InitialLeverage,
-                        FormattingDescription = new 낙.낙냺(brebrielement.InitialLeverage),
+                        FormattingDescription = new 낙.BinanceIntValueFormattingDescription(brebrielement.InitialLeverage),
                     });
                 }
                 else
@@ -276,14 +276,14 @@ namespace 낗
             if (this.낒넆냗.Cache.NettingType == NettingType.MultiPosition)
             {
                 result.PositionSide = parameters.Side == Side.Buy ? Strings.낭낸() : Strings.낭낦();
-                if(orderType == 낙.낙낖.낒냰낲 || reduceOnly)
+                if(orderType == 낙.ReduceOnlyMode.낒냰낲 || reduceOnly)
                 {
                     result.PositionSide = parameters.Side == Side.Buy ? Strings.낭낦() : Strings.낭낸();
                 }
             }
             else
             {
-                if (orderType == 낙.낙낖.낒냰낲 || reduceOnly)
+                if (orderType == 낙.ReduceOnlyMode.낒냰낲 || reduceOnly)
                 {
                     result.ReduceOnly = true;
                 }
@@ -398,7 +398,7 @@ namespace 낗
             {
                 Id = Strings.낒났(),
                 Value = order.ReduceOnly ? 2 : 1,
-                FormattingDescription = new 낙.낙낳(order.ReduceOnly ? 낙.낙낖.낒냰낲 : 낙.낙낖.낒낰냵)
+                FormattingDescription = new 낙.BinanceMarginTypeFormattingDescription(order.ReduceOnly ? 낙.ReduceOnlyMode.낒냰낲 : 낙.ReduceOnlyMode.낒낰냵)
             });
             // Working type is not shown for these two order types.
             if(order.WorkingType != null && order.OrderType != Strings.낭낰() && order.OrderType != Strings.낭넌())

@@ -227,7 +227,7 @@ namespace 낗
 			{
 				return null;
 			}
-			return (from r in accountTradesLoadingStrategy.낿(new 낙.낙넋
+			return (from r in accountTradesLoadingStrategy.낿(new 낙.BinanceHistoryLoadingParameters
 			{
 				From = parameters.From,
 				To = parameters.To,
@@ -253,7 +253,7 @@ namespace 낗
 			}
 			Task.Run(() =>
 			{
-				this.AccountTradesLoadingStrategy?.낿(new 낙.낙넋
+				this.AccountTradesLoadingStrategy?.낿(new 낙.BinanceHistoryLoadingParameters
 				{
 					From = parameters.From,
 					To = parameters.To,
@@ -273,7 +273,7 @@ namespace 낗
 			{
 				return null;
 			}
-			return (from r in accountOrdersLoadingStrategy.낿(new 낙.낙넋
+			return (from r in accountOrdersLoadingStrategy.낿(new 낙.BinanceHistoryLoadingParameters
 			{
 				From = parameters.From,
 				To = parameters.To,
@@ -669,7 +669,7 @@ namespace 낗
 					EndTime = new long?(endTime),
 					Limit = new int?(1000)
 				}, BinanceRequestPriority.Normal, token)), 1000);
-				foreach (BinanceOrder binanceOrder in operationBuilder.낿(new 낙.낙넋
+				foreach (BinanceOrder binanceOrder in operationBuilder.낿(new 낙.BinanceHistoryLoadingParameters
 				{
 					From = value,
 					To = value2,
@@ -749,7 +749,7 @@ namespace 낗
 					EndTime = new long?(endTime),
 					Limit = new int?(1000)
 				}, BinanceRequestPriority.Normal, token)), 1000);
-				foreach (BinanceAccountTrade binanceAccountTrade in operationBuilder.낿(new 낙.낙넋
+				foreach (BinanceAccountTrade binanceAccountTrade in operationBuilder.낿(new 낙.BinanceHistoryLoadingParameters
 				{
 					From = value,
 					To = value2,

@@ -33,12 +33,12 @@ namespace 낙
         private readonly bool allowLoadUserOrdersHistory;
         private readonly bool isTestnet;
         private readonly PnlCalculationPrice slTpTriggerPrice;
-        private readonly 낙냾 openInterestMode;
+        private readonly OpenInterestMode openInterestMode;
         private readonly TimeSpan openInterestUpdatePeriod;
         private readonly bool calculatePnlLocally;
         private readonly PnlCalculationPrice pnlCalculationPrice;
         private readonly PnlCalculationFormula pnlCalculationFormula;
-        private readonly 낙냦 realtimeTradesSource;
+        private readonly RealtimeTradesSource realtimeTradesSource;
         private readonly bool loadFundingRatesEnabled;
         private readonly TimeSpan checkOrdersInterval;
         private int orderBookDepth;
@@ -65,12 +65,12 @@ namespace 낙
         public bool AllowLoadUserOrdersHistory { get => allowLoadUserOrdersHistory; init => allowLoadUserOrdersHistory = value; }
         public bool IsTestnet { get => isTestnet; init => isTestnet = value; }
         public PnlCalculationPrice SlTpTriggerPrice { get => slTpTriggerPrice; init => slTpTriggerPrice = value; }
-        public 낙냾 OpenInterestMode { get => openInterestMode; init => openInterestMode = value; }
+        public OpenInterestMode OpenInterestMode { get => openInterestMode; init => openInterestMode = value; }
         public TimeSpan OpenInterestUpdatePeriod { get => openInterestUpdatePeriod; init => openInterestUpdatePeriod = value; }
         public bool CalculatePnlLocally { get => calculatePnlLocally; init => calculatePnlLocally = value; }
         public PnlCalculationPrice PnlCalculationPrice { get => pnlCalculationPrice; init => pnlCalculationPrice = value; }
         public PnlCalculationFormula PnlCalculationFormula { get => pnlCalculationFormula; init => pnlCalculationFormula = value; }
-        public 낙냦 RealtimeTradesSource { get => realtimeTradesSource; init => realtimeTradesSource = value; }
+        public RealtimeTradesSource RealtimeTradesSource { get => realtimeTradesSource; init => realtimeTradesSource = value; }
         public bool LoadFundingRatesEnabled { get => loadFundingRatesEnabled; init => loadFundingRatesEnabled = value; }
         public TimeSpan CheckOrdersInterval { get => checkOrdersInterval; init => checkOrdersInterval = value; }
         public int OrderBookDepth { get => orderBookDepth; set => orderBookDepth = value; }

@@ -112,7 +112,7 @@ namespace 낗
             // Open interest timers are never started on testnet or when the mode is disabled. The
             // pending loader runs every 5 seconds to pick up new Last subscriptions without
             // waiting a full update period.
-            if (!this.Context.Settings.IsTestnet && this.Context.Settings.OpenInterestMode != 낙.낙냾.Disabled)
+            if (!this.Context.Settings.IsTestnet && this.Context.Settings.OpenInterestMode != 낙.OpenInterestMode.Disabled)
             {
                 this.ActionRepeater.BeginRepeat(this.LoadPendingOpenInterest, TimeSpan.FromSeconds(5));
                 this.ActionRepeater.BeginRepeat(this.UpdateSubscribedOpenInterest, this.Context.Settings.OpenInterestUpdatePeriod);
@@ -207,14 +207,14 @@ namespace 낗
                 {
                     switch (this.Context.Settings.RealtimeTradesSource)
                     {
-                        case 낙.낙냦.낒냰낓:
+                        case 낙.RealtimeTradesSource.낒냰낓:
                             dataTypes.Add(낙.낭낭낁.낭낅낒);
                             this.Context.Cache.낿(parameters.SymbolId);
                             break;
-                        case 낙.낙냦.낒냰냐:
+                        case 낙.RealtimeTradesSource.낒냰냐:
                             dataTypes.Add(낙.낭낭낁.낭낄낙);
                             break;
-                        case 낙.낙냦.낒냰낻:
+                        case 낙.RealtimeTradesSource.낒냰낻:
                             // A failure from the external vendor is shown to the user as a refused
                             // ticket instead of breaking the subscription call. Open interest
                             // queuing and the mark and ticker streams still proceed.
@@ -231,7 +231,7 @@ namespace 낗
                             break;
                     }
 
-                    if (this.Context.Settings.OpenInterestMode != 낙.낙냾.Disabled)
+                    if (this.Context.Settings.OpenInterestMode != 낙.OpenInterestMode.Disabled)
                     {
                         lock (this.openInterestSymbolsLock)
                         {
@@ -309,14 +309,14 @@ namespace 낗
                 {
                     switch (this.Context.Settings.RealtimeTradesSource)
                     {
-                        case 낙.낙냦.낒냰낓:
+                        case 낙.RealtimeTradesSource.낒냰낓:
                             dataTypes.Add(낙.낭낭낁.낭낅낒);
                             this.Context.Cache.LastStorages.TryRemove(parameters.SymbolId, out _);
                             break;
-                        case 낙.낙냦.낒냰냐:
+                        case 낙.RealtimeTradesSource.낒냰냐:
                             dataTypes.Add(낙.낭낭낁.낭낄낙);
                             break;
-                        case 낙.낙냦.낒냰낻:
+                        case 낙.RealtimeTradesSource.낒냰낻:
                             this.ExternalMarketDataVendor?.UnSubscribeSymbol(new SubscribeQuotesParameters(parameters.SymbolId, SubscribeQuoteType.Last));
                             this.Context.Cache.LastStorages.TryRemove(parameters.SymbolId, out _);
                             break;
@@ -388,7 +388,7 @@ namespace 낗
         private void FillOpenInterest(IEnumerable<IHistoryItem> historyItems, string symbolId, DateTime historyFrom, DateTime historyTo,
             string aggregation, CancellationToken cancellationToken)
         {
-            if (this.Context.Settings.IsTestnet || this.Context.Settings.OpenInterestMode != 낙.낙냾.낒냰낵)
+            if (this.Context.Settings.IsTestnet || this.Context.Settings.OpenInterestMode != 낙.OpenInterestMode.낒냰낵)
             {
                 return;
             }

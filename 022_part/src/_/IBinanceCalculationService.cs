@@ -62,7 +62,7 @@ namespace 낙
 			get;
 		}
 
-		IEnumerable<T> Load(낙넋 request);
+		IEnumerable<T> Load(BinanceHistoryLoadingParameters request);
 	}
 
 	enum LoadingMode : int

@@ -13,7 +13,7 @@ namespace 낗
     /// isolated flag on open orders.
     /// </summary>
     internal class MarginMessageFactory : 낙.VendorFactory {
-        private 낙.낙나 maxBorrowableCalculator;
+        private 낙.MarginBalanceCalculator maxBorrowableCalculator;
         public MarginMessageFactory(낙.VendorContext context) : base(context) { }
         /// <summary>
         /// Until this is called the calculator stays null, and order creation then skips automatic
@@ -22,7 +22,7 @@ namespace 낗
         public void 낿(BinanceVendor.Business.BinanceMaxBorrowableProvider provider) {
             // AsyncBehavior is off, so the calculator's values are ready as soon as Populate
             // returns; order building reads them right afterwards.
-            maxBorrowableCalculator = new 낙.낙나(낒넆냗.Cache, provider) {
+            maxBorrowableCalculator = new 낙.MarginBalanceCalculator(낒넆냗.Cache, provider) {
                 AsyncBehavior = false,
             };
         }

@@ -178,7 +178,7 @@ namespace 낗
             {
                 // Every symbol and account pair gets a new calculator, but they all share the
                 // cache and the borrowable provider.
-                return new 낙.낙나(this.낒냺냻.Cache, benifit);
+                return new 낙.MarginBalanceCalculator(this.낒냺냻.Cache, benifit);
             }
 
 

@@ -58,7 +58,7 @@ internal static class OrderSettingsExtensions
 		return items.GetValueOrDefault(false, "USE MARGIN");
 	}
 
-	public static IList<SettingItem> AddReduceOnly(this IList<SettingItem> items, int sortIndex, 낙낖 mode = 낙낖.낒냰낡)
+	public static IList<SettingItem> AddReduceOnly(this IList<SettingItem> items, int sortIndex, ReduceOnlyMode mode = ReduceOnlyMode.낒냰낡)
 	{
 		List<SelectItem> list = new List<SelectItem>
 		{
@@ -75,7 +75,7 @@ internal static class OrderSettingsExtensions
 		});
 		// This hidden flag carries the same relation object as the radio, so both items are driven
 		// together.
-		items.Add(new SettingItemBoolean("3", mode == 낙낖.낒냰낲, 0)
+		items.Add(new SettingItemBoolean("3", mode == ReduceOnlyMode.낒냰낲, 0)
 		{
 			VisibilityMode = VisibilityMode.Hidden,
 			Relation = relation
@@ -83,10 +83,10 @@ internal static class OrderSettingsExtensions
 		return items;
 	}
 
-	public static 낙낖 GetReduceOnly(this IList<SettingItem> items)
+	public static ReduceOnlyMode GetReduceOnly(this IList<SettingItem> items)
 	{
 		// A missing item reads as 0, which is neither radio value 1 nor 2.
-		return (낙낖)items.GetValueOrDefault(0, "2");
+		return (ReduceOnlyMode)items.GetValueOrDefault(0, "2");
 	}
 
 	public static IList<SettingItem> AddTriggerPrice(this IList<SettingItem> items, int sortIndex, string triggerPrice = "CONTRACT_PRICE")

@@ -34,7 +34,7 @@ namespace 낙
 
         public bool AllowSingleSymbolLoading => false;
 
-        public IEnumerable<T0> 낿(낙넋 request)
+        public IEnumerable<T0> 낿(BinanceHistoryLoadingParameters request)
         {
             var logger = context.Logger;
 

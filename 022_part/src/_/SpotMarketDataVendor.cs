@@ -31,7 +31,7 @@ internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnect
                 break;
 
             case SubscribeQuoteType.AllLast:
-                if (Context.Settings.RealtimeTradesSource == 낙냦.낒냰낻)
+                if (Context.Settings.RealtimeTradesSource == RealtimeTradesSource.낒냰낻)
                 {
                     streams.Add(a.co.냶냲());
                 }
@@ -84,7 +84,7 @@ internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnect
                 break;
 
             case SubscribeQuoteType.AllLast:
-                if (Context.Settings.RealtimeTradesSource == 낙냦.낒냰낻)
+                if (Context.Settings.RealtimeTradesSource == RealtimeTradesSource.낒냰낻)
                 {
                     streams.Add(a.co.냶냲());
                 }

@@ -27,7 +27,7 @@ internal class SymbolHistoryLoader<T>(
 
     public bool AllowSingleSymbolLoading => true;
 
-    public IEnumerable<T> 낿(낙넋 request)
+    public IEnumerable<T> 낿(BinanceHistoryLoadingParameters request)
     {
         List<BinanceSymbol> symbols = [.. context.Cache.Symbols.Values
             .Where(symbol => request.SymbolIds == null || request.SymbolIds.Contains(symbol.Name))];

@@ -179,8 +179,8 @@ namespace 낙
             set => isolatedMarginSymbols = value;
         }
 
-        private readonly IDictionary<string, 낙냒> level1;
-        public IDictionary<string, 낙냒> Level1 => level1;
+        private readonly IDictionary<string, Level1Quote> level1;
+        public IDictionary<string, Level1Quote> Level1 => level1;
 
         private readonly IDictionary<string, BinanceBar> lastBar;
         public IDictionary<string, BinanceBar> LastBar => lastBar;
@@ -232,7 +232,7 @@ namespace 낙
             leverageInfo = new Dictionary<string, BinanceLeverageInfo>();
             openInterest = new ConcurrentDictionary<string, double>();
             fundingRate = new Dictionary<string, BinanceFundingRate>();
-            level1 = new Dictionary<string, 낙냒>();
+            level1 = new Dictionary<string, Level1Quote>();
             lastBar = new Dictionary<string, BinanceBar>();
             lastGeneratedTradeTime = new Dictionary<string, DateTime>();
             positionIdByOrderId = new Dictionary<long, string>();

@@ -1,7 +1,7 @@
 namespace 낙;
 
 /// <summary>The last level1 quote of a symbol (best bid and ask).</summary>
-internal class 낙냒
+internal class Level1Quote
 {
     public decimal Bid { get; set; }
 

@@ -6,7 +6,7 @@ namespace 낙;
 /// its callers: the radio's default (낒냰낡) selects the open item and shows no text, as does an order that is not
 /// reduce-only (낒낰냵), so both names are the open value.
 /// </summary>
-internal enum 낙낖
+internal enum ReduceOnlyMode
 {
     낒낰냵 = 1,
     낒냰낡 = 낒낰냵,
