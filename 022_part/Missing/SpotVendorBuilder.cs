@@ -33,12 +33,12 @@ internal class SpotVendorBuilder : VendorBuilderBase
     {
         base.낿();
 
-        var rest = this.낒냺낵.IsTestnet ? BinanceClientConfig.TestnetBaseRestEndpoint : RestEndpoint;
-        var wss = this.낒냺낵.IsTestnet ? BinanceClientConfig.TestnetBaseWssEndpoint : WssEndpoint;
-        this.낒냺낵.BaseMarketDataRestEndpoint = rest;
-        this.낒냺낵.BaseTradingRestEndpoint = rest;
-        this.낒냺낵.BaseMarketDataWssEndpoint = wss;
-        this.낒냺낵.BaseTradingWssEndpoint = wss;
+        var rest = this.connectionInfo.IsTestnet ? BinanceClientConfig.TestnetBaseRestEndpoint : RestEndpoint;
+        var wss = this.connectionInfo.IsTestnet ? BinanceClientConfig.TestnetBaseWssEndpoint : WssEndpoint;
+        this.connectionInfo.BaseMarketDataRestEndpoint = rest;
+        this.connectionInfo.BaseTradingRestEndpoint = rest;
+        this.connectionInfo.BaseMarketDataWssEndpoint = wss;
+        this.connectionInfo.BaseTradingWssEndpoint = wss;
 
         return this;
     }
@@ -50,7 +50,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
     public override 낙.VendorBuilder 낒()
     {
         base.낒();
-        this.낒냺냜.FeedName = global::BinanceVendor.Resources.BinanceCom;
+        this.vendorSettings.FeedName = global::BinanceVendor.Resources.BinanceCom;
 
         return this;
     }
@@ -58,8 +58,8 @@ internal class SpotVendorBuilder : VendorBuilderBase
     /// <summary>The exchange's spot stream limits: 5 requests a second, 1024 streams a connection.</summary>
     public override 낙.VendorBuilder 넌()
     {
-        this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
-        this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
+        this.marketDataLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
+        this.tradingLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
 
         return this;
     }
@@ -70,39 +70,39 @@ internal class SpotVendorBuilder : VendorBuilderBase
     /// </summary>
     public override 낙.VendorBuilder 낰()
     {
-        this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
-        this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
+        this.marketDataApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
+        this.tradingApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
 
         return this;
     }
 
     public override 낙.VendorBuilder 낣()
     {
-        this.낒냺냐 = new BinanceSpotMarketDataClient(new BinanceClientConfig
+        this.marketDataApiClient = new BinanceSpotMarketDataClient(new BinanceClientConfig
         {
-            BaseRestEndpoint = this.낒냺낵.BaseMarketDataRestEndpoint,
+            BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
             ApiKey = this.DefaultApiKey,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
             SerializerSettings = 낙.낙넊.SerializerSettings,
         },
-        this.낒냺낓,
-        this.낒냺났);
+        this.marketDataApiLimiter,
+        this.debugLogger);
 
         return this;
     }
 
     public override 낙.VendorBuilder 냯()
     {
-        this.낒냺냝 = new BinanceSpotTradingClient(new BinanceClientConfig
+        this.tradingApiClient = new BinanceSpotTradingClient(new BinanceClientConfig
         {
-            BaseRestEndpoint = this.낒냺낵.BaseTradingRestEndpoint,
-            ApiKey = this.낒냺낵.ApiKey,
-            SecretKey = this.낒냺낵.SecretKey,
+            BaseRestEndpoint = this.connectionInfo.BaseTradingRestEndpoint,
+            ApiKey = this.connectionInfo.ApiKey,
+            SecretKey = this.connectionInfo.SecretKey,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
             SerializerSettings = 낙.낙넊.SerializerSettings,
         },
-        this.낒냺낻,
-        this.낒냺났);
+        this.tradingApiLimiter,
+        this.debugLogger);
 
         return this;
     }
@@ -111,21 +111,21 @@ internal class SpotVendorBuilder : VendorBuilderBase
     {
         base.냬();
 
-        this.낒냺냻.VendorName = a.co.넁();
+        this.context.VendorName = a.co.넁();
 
         return this;
     }
 
     public override 낙.VendorBuilder 납()
     {
-        this.낒냺냁 = new SpotMessageFactory(this.낒냺냻);
+        this.factory = new SpotMessageFactory(this.context);
 
         return this;
     }
 
     public override 낙.VendorBuilder 냂()
     {
-        this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
+        this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
         {
             MaxNativeTicksLoadingPeriod = TimeSpan.FromHours(1),
             AllowCalculateQuoteAssetVolumePredicate = _ => true,
@@ -136,21 +136,21 @@ internal class SpotVendorBuilder : VendorBuilderBase
 
     public override 낙.VendorBuilder 낤()
     {
-        var symbolVendor = new SpotMarketDataVendor(this.낒냺낶)
+        var symbolVendor = new SpotMarketDataVendor(this.marketDataConfig)
         {
-            ApiClient = this.낒냺냐,
-            Context = this.낒냺냻,
-            Factory = this.낒냺냁,
-            ExternalMarketDataVendor = this.낒냺냠,
+            ApiClient = this.marketDataApiClient,
+            Context = this.context,
+            Factory = this.factory,
+            ExternalMarketDataVendor = this.externalMarketDataVendor,
             SymbolFiltrationPredicate = this.낿,
             OrderBookProcessorFactory = this.난,
         };
         ((TradingPlatform.BusinessLayer.Integration.IVendor)symbolVendor).Key = a.co.냎냵();
 
-        this.낒냺낔 = symbolVendor;
-        this.낒냺냗 = symbolVendor;
-        this.낒냺냩 = symbolVendor;
-        this.낒냺냿 = symbolVendor;
+        this.symbolVendor = symbolVendor;
+        this.historyVendor = symbolVendor;
+        this.quoteVendor = symbolVendor;
+        this.volumeAnalysisVendor = symbolVendor;
 
         return this;
     }
@@ -165,8 +165,8 @@ internal class SpotVendorBuilder : VendorBuilderBase
     public override 낙.VendorBuilder 냶()
     {
         base.냶();
-        this.낒냺낢 = new StreamConnectionManager.Business.StreamAdapterFactory(endpoint =>
-            new BinanceAPI.Business.BinanceAccountStreamConnectionAdapter(endpoint, this.낒냺낵.SecretKey, this.낒냺났, 낙.낙넊.SerializerSettings));
+        this.tradingAdapterFactory = new StreamConnectionManager.Business.StreamAdapterFactory(endpoint =>
+            new BinanceAPI.Business.BinanceAccountStreamConnectionAdapter(endpoint, this.connectionInfo.SecretKey, this.debugLogger, 낙.낙넊.SerializerSettings));
 
         return this;
     }
@@ -174,7 +174,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
     public override 낙.VendorBuilder 냎()
     {
         base.냎();
-        this.낒냺낾 = this.낒냺낾 with { Endpoint = UserDataWssEndpoint };
+        this.tradingConfig = this.tradingConfig with { Endpoint = UserDataWssEndpoint };
 
         return this;
     }
@@ -182,7 +182,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
     /// <summary>The spot account's stream: subscribed on the WebSocket API under the API key.</summary>
     public override 낙.VendorBuilder 낷()
     {
-        this.낒냺냱 = new global::BinanceVendor.StreamProviders.UserDataStreams.SpotUserDataStream(this.낒냺냻, this.낒냺낾);
+        this.accountStreamProcessor = new global::BinanceVendor.StreamProviders.UserDataStreams.SpotUserDataStream(this.context, this.tradingConfig);
 
         return this;
     }
@@ -190,15 +190,15 @@ internal class SpotVendorBuilder : VendorBuilderBase
     /// <summary>The spot trading sub-vendor, with the keys' account; a connection without keys has no trading.</summary>
     public override 낙.VendorBuilder 냭()
     {
-        if (string.IsNullOrEmpty(this.낒냺낵.ApiKey) || string.IsNullOrEmpty(this.낒냺낵.SecretKey))
+        if (string.IsNullOrEmpty(this.connectionInfo.ApiKey) || string.IsNullOrEmpty(this.connectionInfo.SecretKey))
             return this;
 
-        this.낒냺낫 = new SpotTradingVendor(this.낒냺낾)
+        this.tradingVendor = new SpotTradingVendor(this.tradingConfig)
         {
-            ApiClient = this.낒냺냝,
-            Context = this.낒냺냻,
-            Factory = this.낒냺냁,
-            AccountStreamProcessor = this.낒냺냱,
+            ApiClient = this.tradingApiClient,
+            Context = this.context,
+            Factory = this.factory,
+            AccountStreamProcessor = this.accountStreamProcessor,
         };
 
         return this;

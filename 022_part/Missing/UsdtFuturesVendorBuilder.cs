@@ -33,10 +33,10 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     {
         base.낿();
 
-        this.낒냺낵.BaseMarketDataRestEndpoint = RestEndpoint;
-        this.낒냺낵.BaseTradingRestEndpoint = RestEndpoint;
-        this.낒냺낵.BaseMarketDataWssEndpoint = WssEndpoint;
-        this.낒냺낵.BaseTradingWssEndpoint = WssEndpoint;
+        this.connectionInfo.BaseMarketDataRestEndpoint = RestEndpoint;
+        this.connectionInfo.BaseTradingRestEndpoint = RestEndpoint;
+        this.connectionInfo.BaseMarketDataWssEndpoint = WssEndpoint;
+        this.connectionInfo.BaseTradingWssEndpoint = WssEndpoint;
 
         return this;
     }
@@ -46,11 +46,11 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         base.낒();
 
         // As the COIN-M form: market history up to 190 days back, no user-trades window, 100 orders a history page.
-        this.낒냺냜.HistoryLoadingPeriod = TimeSpan.FromDays(190);
-        this.낒냺냜.UserTradesLoadingPeriod = Timeout.InfiniteTimeSpan;
-        this.낒냺냜.OrdersHistoryPerRequestLimit = 100;
+        this.vendorSettings.HistoryLoadingPeriod = TimeSpan.FromDays(190);
+        this.vendorSettings.UserTradesLoadingPeriod = Timeout.InfiniteTimeSpan;
+        this.vendorSettings.OrdersHistoryPerRequestLimit = 100;
         // The feed the futures account worker and trading vendor tell the USDT-M account by (COIN-M names its own).
-        this.낒냺냜.FeedName = global::BinanceVendor.Resources.AccountFeedFutures;
+        this.vendorSettings.FeedName = global::BinanceVendor.Resources.AccountFeedFutures;
 
         return this;
     }
@@ -58,46 +58,46 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     /// <summary>The futures stream limits (as the COIN-M form asks them: 200 requests a second, 50 streams a connection).</summary>
     public override 낙.VendorBuilder 넌()
     {
-        this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
-        this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
+        this.marketDataLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
+        this.tradingLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
 
         return this;
     }
 
     public override 낙.VendorBuilder 낰()
     {
-        this.낒냺낓 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
-        this.낒냺낻 = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
+        this.marketDataApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
+        this.tradingApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
 
         return this;
     }
 
     public override 낙.VendorBuilder 낣()
     {
-        this.낒냺냐 = new BinanceUsdtMFuturesMarketDataClient(new BinanceClientConfig
+        this.marketDataApiClient = new BinanceUsdtMFuturesMarketDataClient(new BinanceClientConfig
         {
-            BaseRestEndpoint = this.낒냺낵.BaseMarketDataRestEndpoint,
+            BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
             SerializerSettings = 낙.낙넊.SerializerSettings,
         },
-        this.낒냺낓,
-        this.낒냺났);
+        this.marketDataApiLimiter,
+        this.debugLogger);
 
         return this;
     }
 
     public override 낙.VendorBuilder 냯()
     {
-        this.낒냺냝 = new BinanceUsdtMFuturesTradingClient(new BinanceClientConfig
+        this.tradingApiClient = new BinanceUsdtMFuturesTradingClient(new BinanceClientConfig
         {
-            BaseRestEndpoint = this.낒냺낵.BaseTradingRestEndpoint,
-            ApiKey = this.낒냺낵.ApiKey,
-            SecretKey = this.낒냺낵.SecretKey,
+            BaseRestEndpoint = this.connectionInfo.BaseTradingRestEndpoint,
+            ApiKey = this.connectionInfo.ApiKey,
+            SecretKey = this.connectionInfo.SecretKey,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
             SerializerSettings = 낙.낙넊.SerializerSettings,
         },
-        this.낒냺낻,
-        this.낒냺났);
+        this.tradingApiLimiter,
+        this.debugLogger);
 
         return this;
     }
@@ -106,7 +106,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     {
         base.냬();
 
-        this.낒냺냻.VendorName = a.co.낫();
+        this.context.VendorName = a.co.낫();
 
         return this;
     }
@@ -114,10 +114,10 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     /// <summary>The futures message factory, with the futures account worker and the close-order worker.</summary>
     public override 낙.VendorBuilder 납()
     {
-        this.낒냺냁 = new BinanceOrderFactory(this.낒냺냻)
+        this.factory = new BinanceOrderFactory(this.context)
         {
             AccountWorker = new global::BinanceVendor.Business.Factories.Workers.BinanceFactoryAccountWorker(),
-            CloseOrderWorker = new BinanceCloseOrderWorker(this.낒냺냻),
+            CloseOrderWorker = new BinanceCloseOrderWorker(this.context),
         };
 
         return this;
@@ -125,7 +125,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
 
     public override 낙.VendorBuilder 냂()
     {
-        this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
+        this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
         {
             MaxNativeTicksLoadingPeriod = TimeSpan.FromHours(1),
             AllowCalculateQuoteAssetVolumePredicate = _ => false,
@@ -136,12 +136,12 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
 
     public override 낙.VendorBuilder 낤()
     {
-        var symbolVendor = new FuturesMarketDataVendor(this.낒냺낶)
+        var symbolVendor = new FuturesMarketDataVendor(this.marketDataConfig)
         {
-            ApiClient = this.낒냺냐,
-            Context = this.낒냺냻,
-            Factory = this.낒냺냁,
-            ExternalMarketDataVendor = this.낒냺냠,
+            ApiClient = this.marketDataApiClient,
+            Context = this.context,
+            Factory = this.factory,
+            ExternalMarketDataVendor = this.externalMarketDataVendor,
             // USDT-M contracts report their state in "status" as spot symbols do (the contract-status test 낒 is COIN-M's,
             // whose contracts report "contractStatus").
             SymbolFiltrationPredicate = this.낿,
@@ -149,10 +149,10 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         };
         ((IVendor)symbolVendor).Key = a.co.냎냵();
 
-        this.낒냺낔 = symbolVendor;
-        this.낒냺냗 = symbolVendor;
-        this.낒냺냩 = symbolVendor;
-        this.낒냺냿 = symbolVendor;
+        this.symbolVendor = symbolVendor;
+        this.historyVendor = symbolVendor;
+        this.quoteVendor = symbolVendor;
+        this.volumeAnalysisVendor = symbolVendor;
 
         return this;
     }
@@ -166,18 +166,18 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     /// </summary>
     public override 낙.VendorBuilder 냭()
     {
-        if (this.낒냺낵.ConnectionType != a.co.냡())
+        if (this.connectionInfo.ConnectionType != a.co.냡())
             return this;
 
-        this.낒냺낫 = new BinanceOrderVendor(this.낒냺낾)
+        this.tradingVendor = new BinanceOrderVendor(this.tradingConfig)
         {
-            ApiClient = this.낒냺냝,
-            Context = this.낒냺냻,
-            Factory = this.낒냺냁,
-            SymbolVendor = this.낒냺낔,
+            ApiClient = this.tradingApiClient,
+            Context = this.context,
+            Factory = this.factory,
+            SymbolVendor = this.symbolVendor,
             AccountCalculator = new global::BinanceVendor.BalanceCalculators.UmDelivery.DeliveryMarginCalculator(),
-            BalanceCalculatorFactory = (symbol, account) => new 낙.FuturesBalanceCalculator(this.낒냺냻),
-            AccountStreamProcessor = this.낒냺냱,
+            BalanceCalculatorFactory = (symbol, account) => new 낙.FuturesBalanceCalculator(this.context),
+            AccountStreamProcessor = this.accountStreamProcessor,
         };
 
         return this;

@@ -46,23 +46,23 @@ namespace 낗
 
             // Testnet wins over portfolio margin. When both flags are set, the portfolio-margin
             // endpoints are never used.
-            if (this.낒냺낵.IsTestnet)
+            if (this.connectionInfo.IsTestnet)
             {
-                this.낒냺낵.BaseMarketDataRestEndpoint = a.co.냎냚();
-                this.낒냺낵.BaseTradingRestEndpoint = a.co.냎냚();
-                this.낒냺낵.BaseMarketDataWssEndpoint = a.co.냎냺();
-                this.낒냺낵.BaseTradingWssEndpoint = a.co.냎냺();
+                this.connectionInfo.BaseMarketDataRestEndpoint = a.co.냎냚();
+                this.connectionInfo.BaseTradingRestEndpoint = a.co.냎냚();
+                this.connectionInfo.BaseMarketDataWssEndpoint = a.co.냎냺();
+                this.connectionInfo.BaseTradingWssEndpoint = a.co.냎냺();
             }
 
-            else if (this.낒냺낵.IsPortfolioMargin)
+            else if (this.connectionInfo.IsPortfolioMargin)
             {
-                this.낒냺낵.BaseMarketDataRestEndpoint = RestEndpoint;
-                this.낒냺낵.BaseTradingRestEndpoint = PortfolioMarginRestEndpoint;
-                this.낒냺낵.BaseMarketDataWssEndpoint = WssEndpoint;
+                this.connectionInfo.BaseMarketDataRestEndpoint = RestEndpoint;
+                this.connectionInfo.BaseTradingRestEndpoint = PortfolioMarginRestEndpoint;
+                this.connectionInfo.BaseMarketDataWssEndpoint = WssEndpoint;
                 // Portfolio margin uses one trading stream endpoint when the connection type
                 // matches that value and another otherwise. Market data always stays on its own
                 // stream endpoint.
-                this.낒냺낵.BaseTradingWssEndpoint = this.낒냺낵.ConnectionType == a.co.냤() ? WssEndpoint : PortfolioMarginWssEndpoint;
+                this.connectionInfo.BaseTradingWssEndpoint = this.connectionInfo.ConnectionType == a.co.냤() ? WssEndpoint : PortfolioMarginWssEndpoint;
             }
 
             else
@@ -70,12 +70,12 @@ namespace 낗
                 // In this branch a setting can still route everything to test endpoints, even
                 // though IsTestnet is false. A missing setting defaults to false, which means live
                 // endpoints.
-                var isTestnet = this.낒냺넊.GetValueOrDefault<bool>(false, a.co.넑(), a.co.낳());
+                var isTestnet = this.settingItems.GetValueOrDefault<bool>(false, a.co.넑(), a.co.낳());
 
-                this.낒냺낵.BaseMarketDataRestEndpoint = isTestnet ? a.co.냎냈() : RestEndpoint;
-                this.낒냺낵.BaseTradingRestEndpoint = isTestnet ? a.co.냎냈() : RestEndpoint;
-                this.낒냺낵.BaseMarketDataWssEndpoint = isTestnet ? a.co.냎낛() : WssEndpoint;
-                this.낒냺낵.BaseTradingWssEndpoint = isTestnet ? a.co.냎낛() : WssEndpoint;
+                this.connectionInfo.BaseMarketDataRestEndpoint = isTestnet ? a.co.냎냈() : RestEndpoint;
+                this.connectionInfo.BaseTradingRestEndpoint = isTestnet ? a.co.냎냈() : RestEndpoint;
+                this.connectionInfo.BaseMarketDataWssEndpoint = isTestnet ? a.co.냎낛() : WssEndpoint;
+                this.connectionInfo.BaseTradingWssEndpoint = isTestnet ? a.co.냎낛() : WssEndpoint;
             }
 
             return this;
@@ -85,16 +85,16 @@ namespace 낗
         {
             base.낒();
 
-            this.낒냺냜.FeedName = a.co.냎냫();
+            this.vendorSettings.FeedName = a.co.냎냫();
             // Past market data is loaded for up to 190 days back.
-            this.낒냺냜.HistoryLoadingPeriod = TimeSpan.FromDays(190);
+            this.vendorSettings.HistoryLoadingPeriod = TimeSpan.FromDays(190);
             // Portfolio margin loads user trades in one-day windows. Every other mode loads them
             // with no window limit.
-            this.낒냺냜.UserTradesLoadingPeriod = this.낒냺낵.IsPortfolioMargin ? TimeSpan.FromDays(1) : Timeout.InfiniteTimeSpan;
-            this.낒냺냜.OrdersHistoryPerRequestLimit = 100;
+            this.vendorSettings.UserTradesLoadingPeriod = this.connectionInfo.IsPortfolioMargin ? TimeSpan.FromDays(1) : Timeout.InfiniteTimeSpan;
+            this.vendorSettings.OrdersHistoryPerRequestLimit = 100;
             // The events route exists only for portfolio margin and is null otherwise. The
             // portfolio balance calculator in 냭 receives this value.
-            this.낒냺냜.EventsRoute = this.낒냺낵.IsPortfolioMargin ? a.co.냎넀() : null;
+            this.vendorSettings.EventsRoute = this.connectionInfo.IsPortfolioMargin ? a.co.냎넀() : null;
 
             return this;
         }
@@ -103,18 +103,18 @@ namespace 낗
         {
             // Both stream managers get the same limits: 50 subscriptions per connection and 200
             // requests per second (the stream manager sets no cap on connections).
-            this.낒냺낡 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
-            this.낒냺낲 = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
+            this.marketDataLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
+            this.tradingLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
 
             return this;
         }
 
         public override 낙.VendorBuilder 낰()
         {
-            this.낒냺낓 = BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
+            this.marketDataApiLimiter = BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
             // The trading limiter follows the portfolio-margin rule only when that mode is on.
             // Otherwise it shares the coin-futures rule with the market data limiter.
-            this.낒냺낻 = this.낒냺낵.IsPortfolioMargin ? BinanceApiLimiter.Create(a.co.냎낵(), BinanceApiLimitsRule.PortfolioMargin) : BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
+            this.tradingApiLimiter = this.connectionInfo.IsPortfolioMargin ? BinanceApiLimiter.Create(a.co.냎낵(), BinanceApiLimitsRule.PortfolioMargin) : BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
 
             return this;
         }
@@ -123,15 +123,15 @@ namespace 낗
         {
             // The market data client uses a fixed API key, not the user's key, and is rate-limited
             // by the market data limiter.
-            this.낒냺냐 = new BinanceCoinMFuturesMarketDataClient(new BinanceClientConfig()
+            this.marketDataApiClient = new BinanceCoinMFuturesMarketDataClient(new BinanceClientConfig()
             {
-                BaseRestEndpoint = this.낒냺낵.BaseMarketDataRestEndpoint,
+                BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
                 ApiKey = a.co.냎남(),
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
                 SerializerSettings = 낙.낙넊.SerializerSettings,
             },
-            this.낒냺낓,
-            this.낒냺났);
+            this.marketDataApiLimiter,
+            this.debugLogger);
 
             return this;
         }
@@ -140,17 +140,17 @@ namespace 낗
         {
             var clientConfig = new BinanceClientConfig()
             {
-                BaseRestEndpoint = this.낒냺낵.BaseTradingRestEndpoint,
-                ApiKey = this.낒냺낵.ApiKey,
-                SecretKey = this.낒냺낵.SecretKey,
+                BaseRestEndpoint = this.connectionInfo.BaseTradingRestEndpoint,
+                ApiKey = this.connectionInfo.ApiKey,
+                SecretKey = this.connectionInfo.SecretKey,
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
                 SerializerSettings = 낙.낙넊.SerializerSettings,
             };
 
             // Both clients are cast to the shared interface so the ternary has one result type.
-            this.낒냺냝 = this.낒냺낵.IsPortfolioMargin 
-                ? new BinanceCoinMFuturesPortfolioTradingClient(clientConfig, this.낒냺낻, this.낒냺났) as IBinanceTradingClient
-                : new BinanceCoinMFuturesTradingClient(clientConfig, this.낒냺낻, this.낒냺났) as IBinanceTradingClient;
+            this.tradingApiClient = this.connectionInfo.IsPortfolioMargin 
+                ? new BinanceCoinMFuturesPortfolioTradingClient(clientConfig, this.tradingApiLimiter, this.debugLogger) as IBinanceTradingClient
+                : new BinanceCoinMFuturesTradingClient(clientConfig, this.tradingApiLimiter, this.debugLogger) as IBinanceTradingClient;
 
             return this;
         }
@@ -159,7 +159,7 @@ namespace 낗
         {
             base.냬();
 
-            this.낒냺냻.VendorName = a.co.낛();
+            this.context.VendorName = a.co.낛();
 
             return this;
         }
@@ -168,12 +168,12 @@ namespace 낗
         {
             // Portfolio margin swaps in its own account worker and close-order worker. All other
             // factory behaviour stays the same.
-            this.낒냺냁 = new CoinFuturesOrderFactory(this.낒냺냻)
+            this.factory = new CoinFuturesOrderFactory(this.context)
             {
-                AccountWorker = this.낒냺낵.IsPortfolioMargin ?
+                AccountWorker = this.connectionInfo.IsPortfolioMargin ?
                     (IBinanceFactoryWorker<낙.VendorContext, MessageAccount>)new PortfolioMarginAccountCreator() :
                     new BinanceFactoryAccountWorker(),
-                CloseOrderWorker = this.낒냺낵.IsPortfolioMargin ? new BinanceClosePositionOrderWorker(this.낒냺냻) : new BinanceCloseOrderWorker(this.낒냺냻),
+                CloseOrderWorker = this.connectionInfo.IsPortfolioMargin ? new BinanceClosePositionOrderWorker(this.context) : new BinanceCloseOrderWorker(this.context),
             };
 
             return this;
@@ -181,7 +181,7 @@ namespace 낗
 
         public override 낙.VendorBuilder 냂()
         {
-            this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
+            this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
             {
                 MaxNativeTicksLoadingPeriod = TimeSpan.FromHours(1),
                 AllowCalculateQuoteAssetVolumePredicate = _ => false,
@@ -192,12 +192,12 @@ namespace 낗
 
         public override 낙.VendorBuilder 낤()
         {
-            var symbolVendor = new FuturesMarketDataVendor(this.낒냺낶)
+            var symbolVendor = new FuturesMarketDataVendor(this.marketDataConfig)
             {
-                ApiClient = this.낒냺냐,
-                Context = this.낒냺냻,
-                Factory = this.낒냺냁,
-                ExternalMarketDataVendor = this.낒냺냠,
+                ApiClient = this.marketDataApiClient,
+                Context = this.context,
+                Factory = this.factory,
+                ExternalMarketDataVendor = this.externalMarketDataVendor,
                 SymbolFiltrationPredicate = 낒,
                 OrderBookProcessorFactory = 냣
             };
@@ -205,10 +205,10 @@ namespace 낗
 
             // A single symbol vendor instance fills all four vendor roles, so those roles share
             // its state.
-            this.낒냺낔 = symbolVendor;
-            this.낒냺냗 = symbolVendor;
-            this.낒냺냩 = symbolVendor;
-            this.낒냺냿 = symbolVendor;
+            this.symbolVendor = symbolVendor;
+            this.historyVendor = symbolVendor;
+            this.quoteVendor = symbolVendor;
+            this.volumeAnalysisVendor = symbolVendor;
 
             return this;
         }
@@ -217,15 +217,15 @@ namespace 낗
         {
             // History loaders and the account vendor are set up only for this connection type. Any
             // other type returns early and leaves them unset.
-            if (this.낒냺낵.ConnectionType != a.co.냡())
+            if (this.connectionInfo.ConnectionType != a.co.냡())
                 return this;
 
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {
-                if (!this.낒냺낵.IsPortfolioMargin)
-                    return new UmCurrentBalanceCalculator(this.낒냺냻);
+                if (!this.connectionInfo.IsPortfolioMargin)
+                    return new UmCurrentBalanceCalculator(this.context);
                 else
-                    return new CmCurrentBalanceCalculator(this.낒냺냻, this.낒냺냜.EventsRoute);
+                    return new CmCurrentBalanceCalculator(this.context, this.vendorSettings.EventsRoute);
             }
 
             // Account history is never requested from more than 180 days before now. For example,
@@ -236,16 +236,16 @@ namespace 낗
             {
                 // The request is cancelled either when the connection closes or by the caller's
                 // token, whichever comes first.
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.낒냺냻.ConnectionCancellation, cancellationToken);
+                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
                 // Clamps the start time to the 180-day reserve. The end time is not passed on to
                 // the query.
                 startTime = Math.Max(startTime, Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds() - reserveHistoryTimeMs);
 
-                var task = this.낒냺냝.GetAccountTradesAsync(new BinanceAccountTradesQueryParams()
+                var task = this.tradingApiClient.GetAccountTradesAsync(new BinanceAccountTradesQueryParams()
                 {
                     Symbol = symbol,
                     StartTime = startTime,
-                    Limit = this.낒냺냜.UserTradesPerRequestLimit
+                    Limit = this.vendorSettings.UserTradesPerRequestLimit
                 },
                 BinanceRequestPriority.Normal, welvanix.Token);
 
@@ -258,14 +258,14 @@ namespace 낗
 
             낙.낙냫<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.낒냺냻.ConnectionCancellation, cancellationToken);
+                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
                 startTime = Math.Max(startTime, Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds() - reserveHistoryTimeMs);
 
-                var task = this.낒냺냝.GetAllOrdersAsync(new BinanceOrdersQueryParams()
+                var task = this.tradingApiClient.GetAllOrdersAsync(new BinanceOrdersQueryParams()
                 {
                     Symbol = symbol,
                     StartTime = startTime,
-                    Limit = this.낒냺냜.OrdersHistoryPerRequestLimit
+                    Limit = this.vendorSettings.OrdersHistoryPerRequestLimit
                 },
                 BinanceRequestPriority.Normal, welvanix.Token);
 
@@ -274,17 +274,17 @@ namespace 낗
                 return task;
             };
 
-            this.낒냺낫 = new BinanceOrderVendor(this.낒냺낾)
+            this.tradingVendor = new BinanceOrderVendor(this.tradingConfig)
             {
-                ApiClient = this.낒냺냝,
-                Context = this.낒냺냻,
-                Factory = this.낒냺냁,
-                SymbolVendor = this.낒냺낔,
-                AccountCalculator = new CoinMarginedMarginCalculator(this.낒냺냻),
+                ApiClient = this.tradingApiClient,
+                Context = this.context,
+                Factory = this.factory,
+                SymbolVendor = this.symbolVendor,
+                AccountCalculator = new CoinMarginedMarginCalculator(this.context),
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
-                AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.SymbolHistoryLoader<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
-                AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.SymbolHistoryLoader<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
-                AccountStreamProcessor = this.낒냺냱
+                AccountTradesLoadingStrategy = this.vendorSettings.AllowLoadUserTradesHistory ? new 낙.SymbolHistoryLoader<BinanceAccountTrade>(this.context, accountTradesLoader, this.vendorSettings.UserTradesPerRequestLimit) : null,
+                AccountOrdersLoadingStrategy = this.vendorSettings.AllowLoadUserOrdersHistory ? new 낙.SymbolHistoryLoader<BinanceOrder>(this.context, accountOrdersLoader, this.vendorSettings.OrdersHistoryPerRequestLimit) : null,
+                AccountStreamProcessor = this.accountStreamProcessor
             };
 
             return this;

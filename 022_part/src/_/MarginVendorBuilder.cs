@@ -37,8 +37,8 @@ namespace 낗
 
             // Under portfolio margin, the trading stream endpoint is replaced unless the
             // connection type matches that value. This mirrors the coin-futures setup.
-            if (this.낒냺낵.IsPortfolioMargin && this.낒냺낵.ConnectionType != a.co.냤())
-                this.낒냺낵.BaseTradingWssEndpoint = a.co.냎냧();
+            if (this.connectionInfo.IsPortfolioMargin && this.connectionInfo.ConnectionType != a.co.냤())
+                this.connectionInfo.BaseTradingWssEndpoint = a.co.냎냧();
 
             return this;
         }
@@ -49,10 +49,10 @@ namespace 낗
 
             // Portfolio margin uses the plain stream adapter. Ordinary margin uses the account
             // adapter, which also receives the secret key.
-            if (this.낒냺낵.IsPortfolioMargin)
-                this.낒냺낢 = new StreamAdapterFactory(this.CreateStreamAdapter);
+            if (this.connectionInfo.IsPortfolioMargin)
+                this.tradingAdapterFactory = new StreamAdapterFactory(this.CreateStreamAdapter);
             else
-                this.낒냺낢 = new StreamAdapterFactory(CreateMarginAccountStreamAdapter);
+                this.tradingAdapterFactory = new StreamAdapterFactory(CreateMarginAccountStreamAdapter);
 
             return this;
         }
@@ -63,23 +63,23 @@ namespace 낗
             // limiter, combining the portfolio, spot and both margin rules.
             base.낰();
 
-            if (this.낒냺낵.IsPortfolioMargin)
-                this.낒냺낻 = BinanceApiLimiter.Create(a.co.냎낵(), BinanceApiLimitsRule.PortfolioMargin, BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
+            if (this.connectionInfo.IsPortfolioMargin)
+                this.tradingApiLimiter = BinanceApiLimiter.Create(a.co.냎낵(), BinanceApiLimitsRule.PortfolioMargin, BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
 
             return this;
         }
 
         public override 낙.VendorBuilder 낣()
         {
-            this.낒냺냐 = new BinanceMarginMarketDataClient(new BinanceClientConfig()
+            this.marketDataApiClient = new BinanceMarginMarketDataClient(new BinanceClientConfig()
             {
-                BaseRestEndpoint = this.낒냺낵.BaseMarketDataRestEndpoint,
+                BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
                 ApiKey = DefaultApiKey,
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
                 SerializerSettings = 낙.낙넊.SerializerSettings,
             },
-            this.낒냺낓,
-            this.낒냺났);
+            this.marketDataApiLimiter,
+            this.debugLogger);
 
             return this;
         }
@@ -88,16 +88,16 @@ namespace 낗
         {
             var clientConfig = new BinanceClientConfig()
             {
-                BaseRestEndpoint = this.낒냺낵.BaseTradingRestEndpoint,
-                ApiKey = this.낒냺낵.ApiKey,
-                SecretKey = this.낒냺낵.SecretKey,
+                BaseRestEndpoint = this.connectionInfo.BaseTradingRestEndpoint,
+                ApiKey = this.connectionInfo.ApiKey,
+                SecretKey = this.connectionInfo.SecretKey,
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
                 SerializerSettings = 낙.낙넊.SerializerSettings,
             };
 
-            this.낒냺냝 = this.낒냺낵.IsPortfolioMargin
-                ? new BinancePortfolioMarginTradingClient(clientConfig, this.낒냺낻, this.낒냺났) as IBinanceTradingClient
-                : new BinanceMarginTradingClient(clientConfig, this.낒냺낻, this.낒냺났) as IBinanceTradingClient;
+            this.tradingApiClient = this.connectionInfo.IsPortfolioMargin
+                ? new BinancePortfolioMarginTradingClient(clientConfig, this.tradingApiLimiter, this.debugLogger) as IBinanceTradingClient
+                : new BinanceMarginTradingClient(clientConfig, this.tradingApiLimiter, this.debugLogger) as IBinanceTradingClient;
 
             return this;
         }
@@ -106,17 +106,17 @@ namespace 낗
         {
             base.냬();
 
-            this.낒냺냻.VendorName = a.co.냩();
+            this.context.VendorName = a.co.냩();
 
             return this;
         }
 
         public override 낙.VendorBuilder 납()
         {
-            this.낒냺냁 = new MarginMessageFactory(this.낒냺냻)
+            this.factory = new MarginMessageFactory(this.context)
             {
                 AccountWorker = new MarginAccountMessageFactory(),
-                CloseOrderWorker = new BinanceCloseOrderWorker(this.낒냺냻),
+                CloseOrderWorker = new BinanceCloseOrderWorker(this.context),
             };
 
             return this;
@@ -124,17 +124,17 @@ namespace 낗
 
         public override 낙.VendorBuilder 낷()
         {
-            if (this.낒냺낵.IsPortfolioMargin)
-                this.낒냺냱 = new SpotListenKeyUserDataStream((IBinanceTradingClient)this.낒냺냝, this.낒냺냻, this.낒냺낾);
+            if (this.connectionInfo.IsPortfolioMargin)
+                this.accountStreamProcessor = new SpotListenKeyUserDataStream((IBinanceTradingClient)this.tradingApiClient, this.context, this.tradingConfig);
             else
-                this.낒냺냱 = new MarginUserDataStream(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺낾);
+                this.accountStreamProcessor = new MarginUserDataStream(this.tradingApiClient as IBinanceMarginTradingClient, this.tradingConfig);
 
             return this;
         }
 
         public override 낙.VendorBuilder 냂()
         {
-            this.낒냺냠 = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
+            this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
             {
                 MaxNativeTicksLoadingPeriod = TimeSpan.FromHours(1),
                 AllowCalculateQuoteAssetVolumePredicate = _ => true,
@@ -145,53 +145,53 @@ namespace 낗
 
         public override 낙.VendorBuilder 낤()
         {
-            var symbolVendor = new MarginMarketDataVendor(this.낒냺낶)
+            var symbolVendor = new MarginMarketDataVendor(this.marketDataConfig)
             {
-                ApiClient = this.낒냺냐,
-                Context = this.낒냺냻,
-                Factory = this.낒냺냁,
-                ExternalMarketDataVendor = this.낒냺냠,
+                ApiClient = this.marketDataApiClient,
+                Context = this.context,
+                Factory = this.factory,
+                ExternalMarketDataVendor = this.externalMarketDataVendor,
                 SymbolFiltrationPredicate = 낭,
                 OrderBookProcessorFactory = 난
             };
             ((IVendor)symbolVendor).Key = a.co.냎냵();
 
-            this.낒냺낔 = symbolVendor;
-            this.낒냺냗 = symbolVendor;
-            this.낒냺냩 = symbolVendor;
-            this.낒냺냿 = symbolVendor;
+            this.symbolVendor = symbolVendor;
+            this.historyVendor = symbolVendor;
+            this.quoteVendor = symbolVendor;
+            this.volumeAnalysisVendor = symbolVendor;
 
             return this;
         }
 
         public override 낙.VendorBuilder 냭()
         {
-            if (this.낒냺낵.ConnectionType != a.co.냡())
+            if (this.connectionInfo.ConnectionType != a.co.냡())
                 return this;
 
             // The max-borrowable provider is shared by the factory, the balance calculators and
             // the account vendor. It is built before them so all three use the same instance.
-            var benifit = new BinanceMaxBorrowableProvider(this.낒냺냝 as IBinanceMarginTradingClient, this.낒냺냻.ConnectionCancellation);
-            (this.낒냺냁 as MarginMessageFactory)?.낿(benifit);
+            var benifit = new BinanceMaxBorrowableProvider(this.tradingApiClient as IBinanceMarginTradingClient, this.context.ConnectionCancellation);
+            (this.factory as MarginMessageFactory)?.낿(benifit);
 
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {
                 // Every symbol and account pair gets a new calculator, but they all share the
                 // cache and the borrowable provider.
-                return new 낙.MarginBalanceCalculator(this.낒냺냻.Cache, benifit);
+                return new 낙.MarginBalanceCalculator(this.context.Cache, benifit);
             }
 
 
             // Unlike coin futures, the start time here is passed through without clamping.
             낙.낙냫<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.낒냺냻.ConnectionCancellation, cancellationToken);
+                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
 
-                var task = this.낒냺냝.GetAccountTradesAsync(new BinanceAccountTradesQueryParams()
+                var task = this.tradingApiClient.GetAccountTradesAsync(new BinanceAccountTradesQueryParams()
                 {
                     Symbol = symbol,
                     StartTime = startTime,
-                    Limit = this.낒냺냜.UserTradesPerRequestLimit
+                    Limit = this.vendorSettings.UserTradesPerRequestLimit
                 },
                 BinanceRequestPriority.Normal, welvanix.Token);
 
@@ -202,13 +202,13 @@ namespace 낗
 
             낙.낙냫<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.낒냺냻.ConnectionCancellation, cancellationToken);
+                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
 
-                var task = this.낒냺냝.GetAllOrdersAsync(new BinanceOrdersQueryParams()
+                var task = this.tradingApiClient.GetAllOrdersAsync(new BinanceOrdersQueryParams()
                 {
                     Symbol = symbol,
                     StartTime = startTime,
-                    Limit = this.낒냺냜.OrdersHistoryPerRequestLimit
+                    Limit = this.vendorSettings.OrdersHistoryPerRequestLimit
                 },
                 BinanceRequestPriority.Normal, welvanix.Token);
 
@@ -217,17 +217,17 @@ namespace 낗
                 return task;
             };
 
-            this.낒냺낫 = new BinanceMarginVendor(this.낒냺낾)
+            this.tradingVendor = new BinanceMarginVendor(this.tradingConfig)
             {
-                ApiClient = this.낒냺냝,
-                Context = this.낒냺냻,
-                Factory = this.낒냺냁,
-                SymbolVendor = this.낒냺낔,
+                ApiClient = this.tradingApiClient,
+                Context = this.context,
+                Factory = this.factory,
+                SymbolVendor = this.symbolVendor,
                 MaxBorrowableProvider = benifit,
                 BalanceCalculatorFactory = new BalanceCalculatorFactory(balanceCalculatorFactory),
-                AccountTradesLoadingStrategy = this.낒냺냜.AllowLoadUserTradesHistory ? new 낙.SymbolHistoryLoader<BinanceAccountTrade>(this.낒냺냻, accountTradesLoader, this.낒냺냜.UserTradesPerRequestLimit) : null,
-                AccountOrdersLoadingStrategy = this.낒냺냜.AllowLoadUserOrdersHistory ? new 낙.SymbolHistoryLoader<BinanceOrder>(this.낒냺냻, accountOrdersLoader, this.낒냺냜.OrdersHistoryPerRequestLimit) : null,
-                AccountStreamProcessor = this.낒냺냱
+                AccountTradesLoadingStrategy = this.vendorSettings.AllowLoadUserTradesHistory ? new 낙.SymbolHistoryLoader<BinanceAccountTrade>(this.context, accountTradesLoader, this.vendorSettings.UserTradesPerRequestLimit) : null,
+                AccountOrdersLoadingStrategy = this.vendorSettings.AllowLoadUserOrdersHistory ? new 낙.SymbolHistoryLoader<BinanceOrder>(this.context, accountOrdersLoader, this.vendorSettings.OrdersHistoryPerRequestLimit) : null,
+                AccountStreamProcessor = this.accountStreamProcessor
             };
 
             return this;
@@ -235,12 +235,12 @@ namespace 낗
 
         private IStreamConnectionAdapter CreateStreamAdapter(string endpoint) 
         {
-            return new BinanceStreamConnectionAdapter(endpoint, this.낒냺났, 낙.낙넊.SerializerSettings);
+            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.낙넊.SerializerSettings);
         }
 
         private IStreamConnectionAdapter CreateMarginAccountStreamAdapter(string endpoint)
         {
-            return new BinanceMarginAccountStreamConnectionAdapter(endpoint, this.낒냺낵.SecretKey, this.낒냺났, 낙.낙넊.SerializerSettings);
+            return new BinanceMarginAccountStreamConnectionAdapter(endpoint, this.connectionInfo.SecretKey, this.debugLogger, 낙.낙넊.SerializerSettings);
         }
     }
 }

@@ -27,16 +27,16 @@ namespace 낗
         {
             // This replaces the base endpoint setup instead of extending it. Test and
             // portfolio-margin endpoints are never chosen here.
-            this.낒냺낵 = new 낙.BinanceConnectionInfo()
+            this.connectionInfo = new 낙.BinanceConnectionInfo()
             {
                 BaseMarketDataRestEndpoint = a.co.냎넉(),
                 BaseTradingRestEndpoint = a.co.냎넉(),
                 BaseMarketDataWssEndpoint = a.co.냎낥(),
                 BaseTradingWssEndpoint = a.co.냎낥(),
                 PingEndpoint = a.co.냎넉(),
-                ConnectionType = this.낒냺넊.GetValue<string>(a.co.냧(), Vendor.CONNECTION),
-                ApiKey = this.낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌냉()),
-                SecretKey = this.낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌넆()),
+                ConnectionType = this.settingItems.GetValue<string>(a.co.냧(), Vendor.CONNECTION),
+                ApiKey = this.settingItems.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌냉()),
+                SecretKey = this.settingItems.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌넆()),
             };
 
             return this;
@@ -46,14 +46,14 @@ namespace 낗
         {
             // Both stream kinds use the plain adapter, so the trading stream does not receive the
             // secret key.
-            this.낒냺낕 = new StreamAdapterFactory(this.CreateMarketDataStreamAdapter);
-            this.낒냺낢 = new StreamAdapterFactory(CreateTradingStreamAdapter);
+            this.marketDataAdapterFactory = new StreamAdapterFactory(this.CreateMarketDataStreamAdapter);
+            this.tradingAdapterFactory = new StreamAdapterFactory(CreateTradingStreamAdapter);
             return this;
         }
 
         public override 낙.VendorBuilder 낷()
         {
-            this.낒냺냱 = new SpotListenKeyUserDataStream(this.낒냺냝, this.낒냺냻, this.낒냺낾);
+            this.accountStreamProcessor = new SpotListenKeyUserDataStream(this.tradingApiClient, this.context, this.tradingConfig);
             return this;
         }
         /// <summary>
@@ -67,12 +67,12 @@ namespace 낗
 
         private IStreamConnectionAdapter CreateMarketDataStreamAdapter(string endpoint)
         {
-            return new BinanceStreamConnectionAdapter(endpoint, this.낒냺났, 낙.낙넊.SerializerSettings);
+            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.낙넊.SerializerSettings);
         }
 
         private IStreamConnectionAdapter CreateTradingStreamAdapter(string endpoint)
         {
-            return new BinanceStreamConnectionAdapter(endpoint, this.낒냺났, 낙.낙넊.SerializerSettings);
+            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.낙넊.SerializerSettings);
         }
     }
 }

@@ -8,30 +8,30 @@ namespace 낗
 
     internal abstract class VendorBuilderBase : VendorBuilder
     {
-        private protected string 낒냺넑;
-        private protected BinanceConnectionInfo 낒냺낵;
-        private protected StreamConnectionManager.Abstractions.IDebugLogger 낒냺났;
-        private protected StreamConnectionManager.Models.StreamConnectionManagerLimits 낒냺낡;
-        private protected StreamConnectionManager.Models.StreamConnectionManagerLimits 낒냺낲;
-        private protected StreamConnectionManager.Business.StreamAdapterFactory 낒냺낕;
-        private protected StreamConnectionManager.Business.StreamAdapterFactory 낒냺낢;
-        private protected StreamConnectionManager.Models.StreamConnectionManagerConfig 낒냺낶;
-        private protected StreamConnectionManager.Models.StreamConnectionManagerConfig 낒냺낾;
-        private protected BinanceAPI.Clients.Business.BinanceApiLimiter 낒냺낓;
-        private protected BinanceAPI.Clients.Business.BinanceApiLimiter 낒냺낻;
-        private protected BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient 낒냺냐;
-        private protected BinanceAPI.Clients.Abstractions.IBinanceTradingClient 낒냺냝;
-        private protected BinanceVendorSettings 낒냺냜;
-        private protected VendorContext 낒냺냻;
-        private protected VendorFactory 낒냺냁;
-        private protected 낙냅 낒냺냱;
-        private protected TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor 낒냺냠;
-        private protected TradingPlatform.BusinessLayer.Integration.ISymbolVendor 낒냺낔;
-        private protected TradingPlatform.BusinessLayer.Integration.IQuoteVendor 낒냺냩;
-        private protected TradingPlatform.BusinessLayer.Integration.IHistoryVendor 낒냺냗;
-        private protected TradingPlatform.BusinessLayer.Integration.IVolumeAnalysisVendor 낒냺냿;
-        private protected TradingPlatform.BusinessLayer.Integration.ITradingVendor 낒냺낫;
-        private protected readonly IList<TradingPlatform.BusinessLayer.SettingItem> 낒냺넊;
+        private protected string connectionName;
+        private protected BinanceConnectionInfo connectionInfo;
+        private protected StreamConnectionManager.Abstractions.IDebugLogger debugLogger;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerLimits marketDataLimits;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerLimits tradingLimits;
+        private protected StreamConnectionManager.Business.StreamAdapterFactory marketDataAdapterFactory;
+        private protected StreamConnectionManager.Business.StreamAdapterFactory tradingAdapterFactory;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerConfig marketDataConfig;
+        private protected StreamConnectionManager.Models.StreamConnectionManagerConfig tradingConfig;
+        private protected BinanceAPI.Clients.Business.BinanceApiLimiter marketDataApiLimiter;
+        private protected BinanceAPI.Clients.Business.BinanceApiLimiter tradingApiLimiter;
+        private protected BinanceAPI.Clients.Abstractions.IBinanceMarketDataClient marketDataApiClient;
+        private protected BinanceAPI.Clients.Abstractions.IBinanceTradingClient tradingApiClient;
+        private protected BinanceVendorSettings vendorSettings;
+        private protected VendorContext context;
+        private protected VendorFactory factory;
+        private protected 낙냅 accountStreamProcessor;
+        private protected TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor externalMarketDataVendor;
+        private protected TradingPlatform.BusinessLayer.Integration.ISymbolVendor symbolVendor;
+        private protected TradingPlatform.BusinessLayer.Integration.IQuoteVendor quoteVendor;
+        private protected TradingPlatform.BusinessLayer.Integration.IHistoryVendor historyVendor;
+        private protected TradingPlatform.BusinessLayer.Integration.IVolumeAnalysisVendor volumeAnalysisVendor;
+        private protected TradingPlatform.BusinessLayer.Integration.ITradingVendor tradingVendor;
+        private protected readonly IList<TradingPlatform.BusinessLayer.SettingItem> settingItems;
 
         public abstract VendorBuilder 넌();
         public abstract VendorBuilder 낰();
@@ -50,7 +50,7 @@ namespace 낗
 
         protected VendorBuilderBase(IList<TradingPlatform.BusinessLayer.SettingItem> settings)
         {
-            낒냺넊 = settings;
+            settingItems = settings;
         }
 
         /// <summary>
@@ -64,7 +64,7 @@ namespace 낗
             {
                 return new CoinFuturesVendorBuilder(settings)
                 {
-                    낒냺넑 = connectionName,
+                    connectionName = connectionName,
                 };
             }
 
@@ -72,7 +72,7 @@ namespace 낗
             {
                 return new UsdtFuturesVendorBuilder(settings)
                 {
-                    낒냺넑 = connectionName,
+                    connectionName = connectionName,
                 };
             }
 
@@ -80,7 +80,7 @@ namespace 낗
             {
                 return new MarginVendorBuilder(settings)
                 {
-                    낒냺넑 = connectionName,
+                    connectionName = connectionName,
                 };
             }
 
@@ -88,7 +88,7 @@ namespace 낗
             {
                 return new SpotFixedEndpointsVendorBuilder(settings)
                 {
-                    낒냺넑 = connectionName,
+                    connectionName = connectionName,
                 };
             }
 
@@ -96,7 +96,7 @@ namespace 낗
             {
                 return new SpotVendorBuilder(settings)
                 {
-                    낒냺넑 = connectionName,
+                    connectionName = connectionName,
                 };
             }
 
@@ -110,19 +110,19 @@ namespace 낗
         /// </summary>
         public virtual VendorBuilder 낿()
         {
-            낒냺낵 = new BinanceConnectionInfo
+            connectionInfo = new BinanceConnectionInfo
             {
-                ApiKey = 낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌냉()),
-                SecretKey = 낒냺넊.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌넆()),
-                ConnectionType = 낒냺넊.GetValue<string>(a.co.냧(), TradingPlatform.BusinessLayer.Integration.Vendor.CONNECTION),
+                ApiKey = settingItems.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌냉()),
+                SecretKey = settingItems.GetValueOrDefault<string>(null, a.co.냧(), a.co.넌넆()),
+                ConnectionType = settingItems.GetValue<string>(a.co.냧(), TradingPlatform.BusinessLayer.Integration.Vendor.CONNECTION),
                 PingEndpoint = a.co.낢(),
             };
 
             // Testnet and portfolio-margin flags both depend on the connection type and on one
             // shared setting value. Since that value can equal only one of the two compared
             // strings, at most one flag is ever true.
-            낒냺낵.IsTestnet = 낒냺낵.ConnectionType == a.co.냡() && 낒냺넊.GetValueOrDefault<string>(a.co.낚(), a.co.냧(), a.co.냪()) == a.co.낺();
-            낒냺낵.IsPortfolioMargin = 낒냺낵.ConnectionType == a.co.냡() && 낒냺넊.GetValueOrDefault<string>(a.co.낚(), a.co.냧(), a.co.냪()) == a.co.냸();
+            connectionInfo.IsTestnet = connectionInfo.ConnectionType == a.co.냡() && settingItems.GetValueOrDefault<string>(a.co.낚(), a.co.냧(), a.co.냪()) == a.co.낺();
+            connectionInfo.IsPortfolioMargin = connectionInfo.ConnectionType == a.co.냡() && settingItems.GetValueOrDefault<string>(a.co.낚(), a.co.냧(), a.co.냪()) == a.co.냸();
 
             return this;
         }
@@ -136,9 +136,9 @@ namespace 낗
         /// </summary>
         public virtual VendorBuilder 낒()
         {
-            낒냺냜 = new BinanceVendorSettings
+            vendorSettings = new BinanceVendorSettings
             {
-                IsTestnet = 낒냺낵.IsTestnet,
+                IsTestnet = connectionInfo.IsTestnet,
                 Level1UpdateFrequency = GetSettingValue<Level1UpdateFrequency>(a.co.냐(), Level1UpdateFrequency.낒냰넏),
                 Level1UpdatePeriod = TimeSpan.FromSeconds(GetSettingValue<int>(a.co.냃(), 3)),
                 AccountCustomName = GetSettingValue<string>(a.co.넌냺(), string.Empty),
@@ -171,9 +171,9 @@ namespace 낗
         /// </summary>
         public VendorBuilder 낭()
         {
-            if (낒냺냜.IsTraceLogsEnabled)
+            if (vendorSettings.IsTraceLogsEnabled)
             {
-                낒냺났 = new BinanceVendor.Misc.BinanceLogger(낒냺넑);
+                debugLogger = new BinanceVendor.Misc.BinanceLogger(connectionName);
             }
 
             return this;
@@ -181,8 +181,8 @@ namespace 낗
 
         public virtual VendorBuilder 냶()
         {
-            낒냺낕 = new StreamConnectionManager.Business.StreamAdapterFactory(CreateMarketDataAdapter);
-            낒냺낢 = new StreamConnectionManager.Business.StreamAdapterFactory(CreateTradingAdapter);
+            marketDataAdapterFactory = new StreamConnectionManager.Business.StreamAdapterFactory(CreateMarketDataAdapter);
+            tradingAdapterFactory = new StreamConnectionManager.Business.StreamAdapterFactory(CreateTradingAdapter);
 
             return this;
         }
@@ -195,24 +195,24 @@ namespace 낗
         /// </summary>
         public virtual VendorBuilder 냎()
         {
-            낒냺낶 = new StreamConnectionManager.Models.StreamConnectionManagerConfig
+            marketDataConfig = new StreamConnectionManager.Models.StreamConnectionManagerConfig
             {
-                Endpoint = 낒냺낵.BaseMarketDataWssEndpoint + a.co.넌냙(),
+                Endpoint = connectionInfo.BaseMarketDataWssEndpoint + a.co.넌냙(),
                 SilentReconnectionPeriod = TimeSpan.FromHours(12), // https://developers.binance.com/docs/derivatives/option/websocket-market-streams#connection-management
-                Limits = 낒냺낡,
-                StreamAdapterFactory = 낒냺낕,
+                Limits = marketDataLimits,
+                StreamAdapterFactory = marketDataAdapterFactory,
                 IsReconnectionAllowedPredicate = key => key.Topic != a.co.냎냼(),
-                DebugLogger = 낒냺났,
+                DebugLogger = debugLogger,
             };
 
-            낒냺낾 = new StreamConnectionManager.Models.StreamConnectionManagerConfig
+            tradingConfig = new StreamConnectionManager.Models.StreamConnectionManagerConfig
             {
-                Endpoint = 낒냺낵.BaseTradingWssEndpoint,
+                Endpoint = connectionInfo.BaseTradingWssEndpoint,
                 SilentReconnectionPeriod = TimeSpan.FromHours(12), // https://developers.binance.com/docs/derivatives/option/websocket-market-streams#connection-management
-                Limits = 낒냺낲,
-                StreamAdapterFactory = 낒냺낢,
+                Limits = tradingLimits,
+                StreamAdapterFactory = tradingAdapterFactory,
                 IsReconnectionAllowedPredicate = key => key.Topic != a.co.냎냼(),
-                DebugLogger = 낒냺났,
+                DebugLogger = debugLogger,
             };
 
             return this;
@@ -227,11 +227,11 @@ namespace 낗
         {
             // The context gets delegates rather than data, so tickers are fetched on demand with
             // whatever token the caller supplies.
-            낒냺냻 = new VendorContext(GetTickers, GetPriceTickers)
+            context = new VendorContext(GetTickers, GetPriceTickers)
             {
-                ConnectionSettings = 낒냺낵,
-                Settings = 낒냺냜,
-                Logger = 낒냺났,
+                ConnectionSettings = connectionInfo,
+                Settings = vendorSettings,
+                Logger = debugLogger,
             };
 
             return this;
@@ -243,7 +243,7 @@ namespace 낗
         /// </summary>
         public virtual VendorBuilder 낷()
         {
-            낒냺냱 = new SpotListenKeyUserDataStream(낒냺냝, 낒냺냻, 낒냺낾);
+            accountStreamProcessor = new SpotListenKeyUserDataStream(tradingApiClient, context, tradingConfig);
 
             return this;
         }
@@ -255,17 +255,17 @@ namespace 낗
         {
             return new BinanceVendorServices
             {
-                ConnectionSettings = 낒냺낵,
-                MarketDataApiLimiter = 낒냺낓,
-                TradingApiLimiter = 낒냺낻,
-                MarketDataApiClient = 낒냺냐,
-                TradingApiClient = 낒냺냝,
-                Context = 낒냺냻,
-                SymbolVendor = 낒냺낔,
-                QuoteVendor = 낒냺냩,
-                HistoryVendor = 낒냺냗,
-                VolumeAnalysisVendor = 낒냺냿,
-                TradingVendor = 낒냺낫,
+                ConnectionSettings = connectionInfo,
+                MarketDataApiLimiter = marketDataApiLimiter,
+                TradingApiLimiter = tradingApiLimiter,
+                MarketDataApiClient = marketDataApiClient,
+                TradingApiClient = tradingApiClient,
+                Context = context,
+                SymbolVendor = symbolVendor,
+                QuoteVendor = quoteVendor,
+                HistoryVendor = historyVendor,
+                VolumeAnalysisVendor = volumeAnalysisVendor,
+                TradingVendor = tradingVendor,
             };
         }
 
@@ -294,13 +294,13 @@ namespace 낗
         /// </summary>
         private protected bool 낭(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
         {
-            if (낒냺냻.Cache.CrossMarginPairs is { } crossMarginPairs
+            if (context.Cache.CrossMarginPairs is { } crossMarginPairs
                 && crossMarginPairs.Contains(symbol.Name))
             {
                 return true;
             }
 
-            if (낒냺냻.Cache.IsolatedMarginSymbols is { } isolatedMarginSymbols
+            if (context.Cache.IsolatedMarginSymbols is { } isolatedMarginSymbols
                 && isolatedMarginSymbols.ContainsKey(symbol.Name))
             {
                 return true;
@@ -311,27 +311,27 @@ namespace 낗
 
         private protected BinanceOrderBookProvider 난()
         {
-            return new BinanceOrderBookProvider(낒냺냐, 낒냺냻, 낒냺냁);
+            return new BinanceOrderBookProvider(marketDataApiClient, context, factory);
         }
 
         private protected BinanceOrderBookProvider 냣()
         {
-            return new FuturesOrderBookProvider(낒냺냐, 낒냺냻, 낒냺냁);
+            return new FuturesOrderBookProvider(marketDataApiClient, context, factory);
         }
 
         private T GetSettingValue<T>(string name, T defaultValue)
         {
-            return 낒냺넊.GetValueOrDefault(defaultValue, a.co.넑(), name);
+            return settingItems.GetValueOrDefault(defaultValue, a.co.넑(), name);
         }
 
         private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateMarketDataAdapter(string endpoint)
         {
-            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, 낒냺났, 낙.낙넊.SerializerSettings);
+            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, debugLogger, 낙.낙넊.SerializerSettings);
         }
 
         private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateTradingAdapter(string endpoint)
         {
-            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, 낒냺났, 낙.낙넊.SerializerSettings);
+            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, debugLogger, 낙.낙넊.SerializerSettings);
         }
 
         /// <summary>
@@ -340,14 +340,14 @@ namespace 낗
         /// </summary>
         private BinanceAPI.Models.MarketData.BinanceTicker[] GetTickers(CancellationToken token)
         {
-            var result = 낙내.낿(낒냺냐.GetTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
+            var result = 낙내.낿(marketDataApiClient.GetTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
 
             return result;
         }
 
         private BinanceAPI.Models.MarketData.BinanceSymbolPriceTicker[] GetPriceTickers(CancellationToken token)
         {
-            var result = 낙내.낿(낒냺냐.GetPriceTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
+            var result = 낙내.낿(marketDataApiClient.GetPriceTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
 
             return result;
         }
