@@ -5,7 +5,7 @@ using TradingPlatform.BusinessLayer;
 
 /// <summary>
 /// Builds a connection's components (endpoints, limiters, clients, context, sub-vendors) through the connection
-/// builder the connection's name picks (VendorBuilderBase.낿 in src/_/__.7.cs), running its steps in the order each needs the
+/// builder the connection's name picks (VendorBuilderBase.Create in src/_/VendorBuilderBase.cs), running its steps in the order each needs the
 /// former ones. A name no builder serves gives null, and Connect fails with its own message.
 /// </summary>
 internal static class ConnectionComponentsFactory
@@ -20,7 +20,7 @@ internal static class ConnectionComponentsFactory
         낙.VendorBuilder builder;
         try
         {
-            builder = 낗.VendorBuilderBase.낿(name, parameters.Settings);
+            builder = 낗.VendorBuilderBase.Create(name, parameters.Settings);
         }
         catch (ArgumentException)
         {

@@ -29,9 +29,9 @@ internal class SpotVendorBuilder : VendorBuilderBase
     /// <summary>The key public market data is asked with: none, spot market data needs no key.</summary>
     private protected virtual string DefaultApiKey => null;
 
-    public override 낙.VendorBuilder 낿()
+    public override 낙.VendorBuilder InitConnectionInfo()
     {
-        base.낿();
+        base.InitConnectionInfo();
 
         var rest = this.connectionInfo.IsTestnet ? BinanceClientConfig.TestnetBaseRestEndpoint : RestEndpoint;
         var wss = this.connectionInfo.IsTestnet ? BinanceClientConfig.TestnetBaseWssEndpoint : WssEndpoint;
@@ -47,16 +47,16 @@ internal class SpotVendorBuilder : VendorBuilderBase
     /// The spot feed: the history service's instruments of this feed are the ones 064 serves (the older spot settings'
     /// Loc.BinanceCom; a marker here).
     /// </summary>
-    public override 낙.VendorBuilder 낒()
+    public override 낙.VendorBuilder InitVendorSettings()
     {
-        base.낒();
+        base.InitVendorSettings();
         this.vendorSettings.FeedName = global::BinanceVendor.Resources.BinanceCom;
 
         return this;
     }
 
     /// <summary>The exchange's spot stream limits: 5 requests a second, 1024 streams a connection.</summary>
-    public override 낙.VendorBuilder 넌()
+    public override 낙.VendorBuilder InitStreamLimits()
     {
         this.marketDataLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
         this.tradingLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 5, maxStreamsPerConnector: 1024, subscriptionsStep: 100);
@@ -68,7 +68,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
     /// Market data and trading share the spot and margin (/sapi) rules, each with its own budget: the margin builder MarginVendorBuilder
     /// takes its limiters from here.
     /// </summary>
-    public override 낙.VendorBuilder 낰()
+    public override 낙.VendorBuilder InitApiLimiters()
     {
         this.marketDataApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
         this.tradingApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.Spot), BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
@@ -76,7 +76,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 낣()
+    public override 낙.VendorBuilder InitMarketDataApiClient()
     {
         this.marketDataApiClient = new BinanceSpotMarketDataClient(new BinanceClientConfig
         {
@@ -91,7 +91,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 냯()
+    public override 낙.VendorBuilder InitTradingApiClient()
     {
         this.tradingApiClient = new BinanceSpotTradingClient(new BinanceClientConfig
         {
@@ -107,23 +107,23 @@ internal class SpotVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 냬()
+    public override 낙.VendorBuilder InitContext()
     {
-        base.냬();
+        base.InitContext();
 
         this.context.VendorName = a.co.넁();
 
         return this;
     }
 
-    public override 낙.VendorBuilder 납()
+    public override 낙.VendorBuilder InitFactory()
     {
         this.factory = new SpotMessageFactory(this.context);
 
         return this;
     }
 
-    public override 낙.VendorBuilder 냂()
+    public override 낙.VendorBuilder InitExternalVendor()
     {
         this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
         {
@@ -134,7 +134,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 낤()
+    public override 낙.VendorBuilder InitSymbolVendor()
     {
         var symbolVendor = new SpotMarketDataVendor(this.marketDataConfig)
         {
@@ -142,8 +142,8 @@ internal class SpotVendorBuilder : VendorBuilderBase
             Context = this.context,
             Factory = this.factory,
             ExternalMarketDataVendor = this.externalMarketDataVendor,
-            SymbolFiltrationPredicate = this.낿,
-            OrderBookProcessorFactory = this.난,
+            SymbolFiltrationPredicate = this.IsSpotSymbolActive,
+            OrderBookProcessorFactory = this.CreateOrderBookProvider,
         };
         ((TradingPlatform.BusinessLayer.Integration.IVendor)symbolVendor).Key = a.co.냎냵();
 
@@ -162,25 +162,25 @@ internal class SpotVendorBuilder : VendorBuilderBase
     internal static string UserDataWssEndpoint { get; set; } = BinanceAPI.Business.BinanceAccountStreamConnectionAdapter.BaseSpotUserWssEndpoint;
 
     /// <summary>The trading streams are the account's: signed with the secret key, on the user-data endpoint.</summary>
-    public override 낙.VendorBuilder 냶()
+    public override 낙.VendorBuilder InitStreamAdapterFactories()
     {
-        base.냶();
+        base.InitStreamAdapterFactories();
         this.tradingAdapterFactory = new StreamConnectionManager.Business.StreamAdapterFactory(endpoint =>
             new BinanceAPI.Business.BinanceAccountStreamConnectionAdapter(endpoint, this.connectionInfo.SecretKey, this.debugLogger, 낙.낙넊.SerializerSettings));
 
         return this;
     }
 
-    public override 낙.VendorBuilder 냎()
+    public override 낙.VendorBuilder InitStreamConnectionManagerConfigs()
     {
-        base.냎();
+        base.InitStreamConnectionManagerConfigs();
         this.tradingConfig = this.tradingConfig with { Endpoint = UserDataWssEndpoint };
 
         return this;
     }
 
     /// <summary>The spot account's stream: subscribed on the WebSocket API under the API key.</summary>
-    public override 낙.VendorBuilder 낷()
+    public override 낙.VendorBuilder InitAccountStreamProcessor()
     {
         this.accountStreamProcessor = new global::BinanceVendor.StreamProviders.UserDataStreams.SpotUserDataStream(this.context, this.tradingConfig);
 
@@ -188,7 +188,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
     }
 
     /// <summary>The spot trading sub-vendor, with the keys' account; a connection without keys has no trading.</summary>
-    public override 낙.VendorBuilder 냭()
+    public override 낙.VendorBuilder InitTradingVendor()
     {
         if (string.IsNullOrEmpty(this.connectionInfo.ApiKey) || string.IsNullOrEmpty(this.connectionInfo.SecretKey))
             return this;

@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
-/// Connection builder for USDT-margined futures (the base of the COIN-M builder CoinFuturesVendorBuilder, src/_/__.6.cs, which overrides
+/// Connection builder for USDT-margined futures (the base of the COIN-M builder CoinFuturesVendorBuilder, src/_/CoinFuturesVendorBuilder.cs, which overrides
 /// each step with the coin-margined clients, rules and endpoints): written from what CoinFuturesVendorBuilder and the base steps call.
 /// The USDT-M endpoints, limits and limiter, the USDT-M clients, the futures message factory BinanceOrderFactory, the futures market
 /// data vendor FuturesMarketDataVendor (contract symbols), and with keys the futures trading vendor on the account's listen-key stream.
@@ -29,9 +29,9 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     {
     }
 
-    public override 낙.VendorBuilder 낿()
+    public override 낙.VendorBuilder InitConnectionInfo()
     {
-        base.낿();
+        base.InitConnectionInfo();
 
         this.connectionInfo.BaseMarketDataRestEndpoint = RestEndpoint;
         this.connectionInfo.BaseTradingRestEndpoint = RestEndpoint;
@@ -41,9 +41,9 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 낒()
+    public override 낙.VendorBuilder InitVendorSettings()
     {
-        base.낒();
+        base.InitVendorSettings();
 
         // As the COIN-M form: market history up to 190 days back, no user-trades window, 100 orders a history page.
         this.vendorSettings.HistoryLoadingPeriod = TimeSpan.FromDays(190);
@@ -56,7 +56,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     }
 
     /// <summary>The futures stream limits (as the COIN-M form asks them: 200 requests a second, 50 streams a connection).</summary>
-    public override 낙.VendorBuilder 넌()
+    public override 낙.VendorBuilder InitStreamLimits()
     {
         this.marketDataLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
         this.tradingLimits = new StreamConnectionManagerLimits(maxRequestsPerSecond: 200, maxStreamsPerConnector: 50, subscriptionsStep: 50);
@@ -64,7 +64,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 낰()
+    public override 낙.VendorBuilder InitApiLimiters()
     {
         this.marketDataApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
         this.tradingApiLimiter = BinanceApiLimiter.Create(nameof(BinanceApiLimitsRule.UsdtFutures), BinanceApiLimitsRule.UsdtFutures);
@@ -72,7 +72,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 낣()
+    public override 낙.VendorBuilder InitMarketDataApiClient()
     {
         this.marketDataApiClient = new BinanceUsdtMFuturesMarketDataClient(new BinanceClientConfig
         {
@@ -86,7 +86,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 냯()
+    public override 낙.VendorBuilder InitTradingApiClient()
     {
         this.tradingApiClient = new BinanceUsdtMFuturesTradingClient(new BinanceClientConfig
         {
@@ -102,9 +102,9 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 냬()
+    public override 낙.VendorBuilder InitContext()
     {
-        base.냬();
+        base.InitContext();
 
         this.context.VendorName = a.co.낫();
 
@@ -112,7 +112,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     }
 
     /// <summary>The futures message factory, with the futures account worker and the close-order worker.</summary>
-    public override 낙.VendorBuilder 납()
+    public override 낙.VendorBuilder InitFactory()
     {
         this.factory = new BinanceOrderFactory(this.context)
         {
@@ -123,7 +123,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 냂()
+    public override 낙.VendorBuilder InitExternalVendor()
     {
         this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor
         {
@@ -134,7 +134,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         return this;
     }
 
-    public override 낙.VendorBuilder 낤()
+    public override 낙.VendorBuilder InitSymbolVendor()
     {
         var symbolVendor = new FuturesMarketDataVendor(this.marketDataConfig)
         {
@@ -142,10 +142,10 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
             Context = this.context,
             Factory = this.factory,
             ExternalMarketDataVendor = this.externalMarketDataVendor,
-            // USDT-M contracts report their state in "status" as spot symbols do (the contract-status test 낒 is COIN-M's,
+            // USDT-M contracts report their state in "status" as spot symbols do (the contract-status test IsContractActive is COIN-M's,
             // whose contracts report "contractStatus").
-            SymbolFiltrationPredicate = this.낿,
-            OrderBookProcessorFactory = this.냣,
+            SymbolFiltrationPredicate = this.IsSpotSymbolActive,
+            OrderBookProcessorFactory = this.CreateFuturesOrderBookProvider,
         };
         ((IVendor)symbolVendor).Key = a.co.냎냵();
 
@@ -159,12 +159,12 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
 
     /// <summary>
     /// The futures trading vendor (BinanceOrderVendor, BinanceOrderVendor), only for the trading connection type (as COIN-M): positions,
-    /// leverage, the futures account, orders, on the account's listen-key stream (the base step 낷). The account's
-    /// trade and order history pager (__.8.cs) stands on a base absent from the sources and is not in the build: no
+    /// leverage, the futures account, orders, on the account's listen-key stream (the base step InitAccountStreamProcessor). The account's
+    /// trade and order history pager (SymbolHistoryLoader.cs) stands on a base absent from the sources and is not in the build: no
     /// history loading strategies. The balance calculators (as COIN-M's factory gives them) are the futures balance
     /// calculator's: the initial margin in the symbol's quoting currency.
     /// </summary>
-    public override 낙.VendorBuilder 냭()
+    public override 낙.VendorBuilder InitTradingVendor()
     {
         if (this.connectionInfo.ConnectionType != a.co.냡())
             return this;

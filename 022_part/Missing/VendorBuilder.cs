@@ -1,56 +1,56 @@
 namespace 낙;
 
 /// <summary>
-/// The steps of a connection builder (src/_/__.7.cs and its per-market subclasses). Each step fills one part of the
-/// connection's components and returns the builder, so ConnectionComponentsFactory chains them in order; 너 gives the
+/// The steps of a connection builder (src/_/VendorBuilderBase.cs and its per-market subclasses). Each step fills one part of the
+/// connection's components and returns the builder, so ConnectionComponentsFactory chains them in order; Build gives the
 /// components built.
 /// </summary>
 internal interface VendorBuilder
 {
     /// <summary>Endpoints, keys and connection kind.</summary>
-    VendorBuilder 낿();
+    VendorBuilder InitConnectionInfo();
 
     /// <summary>The user's options.</summary>
-    VendorBuilder 낒();
+    VendorBuilder InitVendorSettings();
 
     /// <summary>The debug logger (only with trace logs on).</summary>
-    VendorBuilder 낭();
+    VendorBuilder InitDebugLogger();
 
     /// <summary>The stream managers' limits.</summary>
-    VendorBuilder 넌();
+    VendorBuilder InitStreamLimits();
 
     /// <summary>The stream adapter factories.</summary>
-    VendorBuilder 냶();
+    VendorBuilder InitStreamAdapterFactories();
 
     /// <summary>The stream managers' configs.</summary>
-    VendorBuilder 냎();
+    VendorBuilder InitStreamConnectionManagerConfigs();
 
     /// <summary>The REST limiters.</summary>
-    VendorBuilder 낰();
+    VendorBuilder InitApiLimiters();
 
     /// <summary>The market data client.</summary>
-    VendorBuilder 낣();
+    VendorBuilder InitMarketDataApiClient();
 
     /// <summary>The trading client.</summary>
-    VendorBuilder 냯();
+    VendorBuilder InitTradingApiClient();
 
     /// <summary>The connection's context.</summary>
-    VendorBuilder 냬();
+    VendorBuilder InitContext();
 
     /// <summary>The message factory.</summary>
-    VendorBuilder 납();
+    VendorBuilder InitFactory();
 
     /// <summary>The account stream processor.</summary>
-    VendorBuilder 낷();
+    VendorBuilder InitAccountStreamProcessor();
 
     /// <summary>The external market data vendor.</summary>
-    VendorBuilder 냂();
+    VendorBuilder InitExternalVendor();
 
     /// <summary>The market data sub-vendor.</summary>
-    VendorBuilder 낤();
+    VendorBuilder InitSymbolVendor();
 
     /// <summary>The trading sub-vendor.</summary>
-    VendorBuilder 냭();
+    VendorBuilder InitTradingVendor();
 
-    BinanceVendorServices 너();
+    BinanceVendorServices Build();
 }

@@ -1,4 +1,4 @@
-// The wallet transfer's (WalletTransferOperation, __.5.cs; its form in BinanceTradingVendorBase.cs) accessors of the hidden string table: markers made from their names.
+// The wallet transfer's (WalletTransferOperation.cs; its form in BinanceTradingVendorBase.cs) accessors of the hidden string table: markers made from their names.
 namespace a;
 
 internal static partial class co

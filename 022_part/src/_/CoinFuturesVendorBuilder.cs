@@ -40,9 +40,9 @@ namespace 낗
         {
         }
 
-        public override 낙.VendorBuilder 낿()
+        public override 낙.VendorBuilder InitConnectionInfo()
         {
-            base.낿();
+            base.InitConnectionInfo();
 
             // Testnet wins over portfolio margin. When both flags are set, the portfolio-margin
             // endpoints are never used.
@@ -81,9 +81,9 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낒()
+        public override 낙.VendorBuilder InitVendorSettings()
         {
-            base.낒();
+            base.InitVendorSettings();
 
             this.vendorSettings.FeedName = a.co.냎냫();
             // Past market data is loaded for up to 190 days back.
@@ -93,13 +93,13 @@ namespace 낗
             this.vendorSettings.UserTradesLoadingPeriod = this.connectionInfo.IsPortfolioMargin ? TimeSpan.FromDays(1) : Timeout.InfiniteTimeSpan;
             this.vendorSettings.OrdersHistoryPerRequestLimit = 100;
             // The events route exists only for portfolio margin and is null otherwise. The
-            // portfolio balance calculator in 냭 receives this value.
+            // portfolio balance calculator in InitTradingVendor receives this value.
             this.vendorSettings.EventsRoute = this.connectionInfo.IsPortfolioMargin ? a.co.냎넀() : null;
 
             return this;
         }
 
-        public override 낙.VendorBuilder 넌()
+        public override 낙.VendorBuilder InitStreamLimits()
         {
             // Both stream managers get the same limits: 50 subscriptions per connection and 200
             // requests per second (the stream manager sets no cap on connections).
@@ -109,7 +109,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낰()
+        public override 낙.VendorBuilder InitApiLimiters()
         {
             this.marketDataApiLimiter = BinanceApiLimiter.Create(a.co.냎날(), BinanceApiLimitsRule.CoinFutures);
             // The trading limiter follows the portfolio-margin rule only when that mode is on.
@@ -119,7 +119,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낣()
+        public override 낙.VendorBuilder InitMarketDataApiClient()
         {
             // The market data client uses a fixed API key, not the user's key, and is rate-limited
             // by the market data limiter.
@@ -136,7 +136,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냯()
+        public override 낙.VendorBuilder InitTradingApiClient()
         {
             var clientConfig = new BinanceClientConfig()
             {
@@ -155,16 +155,16 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냬()
+        public override 낙.VendorBuilder InitContext()
         {
-            base.냬();
+            base.InitContext();
 
             this.context.VendorName = a.co.낛();
 
             return this;
         }
 
-        public override 낙.VendorBuilder 납()
+        public override 낙.VendorBuilder InitFactory()
         {
             // Portfolio margin swaps in its own account worker and close-order worker. All other
             // factory behaviour stays the same.
@@ -179,7 +179,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냂()
+        public override 낙.VendorBuilder InitExternalVendor()
         {
             this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
             {
@@ -190,7 +190,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낤()
+        public override 낙.VendorBuilder InitSymbolVendor()
         {
             var symbolVendor = new FuturesMarketDataVendor(this.marketDataConfig)
             {
@@ -198,8 +198,8 @@ namespace 낗
                 Context = this.context,
                 Factory = this.factory,
                 ExternalMarketDataVendor = this.externalMarketDataVendor,
-                SymbolFiltrationPredicate = 낒,
-                OrderBookProcessorFactory = 냣
+                SymbolFiltrationPredicate = IsContractActive,
+                OrderBookProcessorFactory = CreateFuturesOrderBookProvider
             };
             ((IVendor)symbolVendor).Key = a.co.냎냵();
 
@@ -213,7 +213,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냭()
+        public override 낙.VendorBuilder InitTradingVendor()
         {
             // History loaders and the account vendor are set up only for this connection type. Any
             // other type returns early and leaves them unset.

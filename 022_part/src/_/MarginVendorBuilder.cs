@@ -31,9 +31,9 @@ namespace 낗
         {
         }
 
-        public override 낙.VendorBuilder 낿()
+        public override 낙.VendorBuilder InitConnectionInfo()
         {
-            base.낿();
+            base.InitConnectionInfo();
 
             // Under portfolio margin, the trading stream endpoint is replaced unless the
             // connection type matches that value. This mirrors the coin-futures setup.
@@ -43,9 +43,9 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냶()
+        public override 낙.VendorBuilder InitStreamAdapterFactories()
         {
-            base.냶();
+            base.InitStreamAdapterFactories();
 
             // Portfolio margin uses the plain stream adapter. Ordinary margin uses the account
             // adapter, which also receives the secret key.
@@ -57,11 +57,11 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낰()
+        public override 낙.VendorBuilder InitApiLimiters()
         {
             // The base limiters are created first. Portfolio margin then replaces only the trading
             // limiter, combining the portfolio, spot and both margin rules.
-            base.낰();
+            base.InitApiLimiters();
 
             if (this.connectionInfo.IsPortfolioMargin)
                 this.tradingApiLimiter = BinanceApiLimiter.Create(a.co.냎낵(), BinanceApiLimitsRule.PortfolioMargin, BinanceApiLimitsRule.Spot, BinanceApiLimitsRule.MarginIP, BinanceApiLimitsRule.MarginUserId);
@@ -69,7 +69,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낣()
+        public override 낙.VendorBuilder InitMarketDataApiClient()
         {
             this.marketDataApiClient = new BinanceMarginMarketDataClient(new BinanceClientConfig()
             {
@@ -84,7 +84,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냯()
+        public override 낙.VendorBuilder InitTradingApiClient()
         {
             var clientConfig = new BinanceClientConfig()
             {
@@ -102,16 +102,16 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냬()
+        public override 낙.VendorBuilder InitContext()
         {
-            base.냬();
+            base.InitContext();
 
             this.context.VendorName = a.co.냩();
 
             return this;
         }
 
-        public override 낙.VendorBuilder 납()
+        public override 낙.VendorBuilder InitFactory()
         {
             this.factory = new MarginMessageFactory(this.context)
             {
@@ -122,7 +122,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낷()
+        public override 낙.VendorBuilder InitAccountStreamProcessor()
         {
             if (this.connectionInfo.IsPortfolioMargin)
                 this.accountStreamProcessor = new SpotListenKeyUserDataStream((IBinanceTradingClient)this.tradingApiClient, this.context, this.tradingConfig);
@@ -132,7 +132,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냂()
+        public override 낙.VendorBuilder InitExternalVendor()
         {
             this.externalMarketDataVendor = new TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor()
             {
@@ -143,7 +143,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낤()
+        public override 낙.VendorBuilder InitSymbolVendor()
         {
             var symbolVendor = new MarginMarketDataVendor(this.marketDataConfig)
             {
@@ -151,8 +151,8 @@ namespace 낗
                 Context = this.context,
                 Factory = this.factory,
                 ExternalMarketDataVendor = this.externalMarketDataVendor,
-                SymbolFiltrationPredicate = 낭,
-                OrderBookProcessorFactory = 난
+                SymbolFiltrationPredicate = IsMarginSymbol,
+                OrderBookProcessorFactory = CreateOrderBookProvider
             };
             ((IVendor)symbolVendor).Key = a.co.냎냵();
 
@@ -164,7 +164,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냭()
+        public override 낙.VendorBuilder InitTradingVendor()
         {
             if (this.connectionInfo.ConnectionType != a.co.냡())
                 return this;

@@ -23,7 +23,7 @@ namespace 낗
         {
         }
 
-        public override 낙.VendorBuilder 낿()
+        public override 낙.VendorBuilder InitConnectionInfo()
         {
             // This replaces the base endpoint setup instead of extending it. Test and
             // portfolio-margin endpoints are never chosen here.
@@ -42,7 +42,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 냶()
+        public override 낙.VendorBuilder InitStreamAdapterFactories()
         {
             // Both stream kinds use the plain adapter, so the trading stream does not receive the
             // secret key.
@@ -51,7 +51,7 @@ namespace 낗
             return this;
         }
 
-        public override 낙.VendorBuilder 낷()
+        public override 낙.VendorBuilder InitAccountStreamProcessor()
         {
             this.accountStreamProcessor = new SpotListenKeyUserDataStream(this.tradingApiClient, this.context, this.tradingConfig);
             return this;
@@ -60,7 +60,7 @@ namespace 낗
         /// This empty override means spot never creates the external market data vendor that margin
         /// and coin futures build.
         /// </summary>
-        public override 낙.VendorBuilder 냂()
+        public override 낙.VendorBuilder InitExternalVendor()
         {
             return this;
         }

@@ -33,13 +33,13 @@ namespace 낗
         private protected TradingPlatform.BusinessLayer.Integration.ITradingVendor tradingVendor;
         private protected readonly IList<TradingPlatform.BusinessLayer.SettingItem> settingItems;
 
-        public abstract VendorBuilder 넌();
-        public abstract VendorBuilder 낰();
-        public abstract VendorBuilder 낣();
-        public abstract VendorBuilder 납();
-        public abstract VendorBuilder 냂();
-        public abstract VendorBuilder 낤();
-        public abstract VendorBuilder 냭();
+        public abstract VendorBuilder InitStreamLimits();
+        public abstract VendorBuilder InitApiLimiters();
+        public abstract VendorBuilder InitMarketDataApiClient();
+        public abstract VendorBuilder InitFactory();
+        public abstract VendorBuilder InitExternalVendor();
+        public abstract VendorBuilder InitSymbolVendor();
+        public abstract VendorBuilder InitTradingVendor();
 
         static VendorBuilderBase()
         {
@@ -58,7 +58,7 @@ namespace 낗
         /// markers in this fixed order. A name containing more than one marker gets the first
         /// match. A name with no marker throws, with the name appended to the message.
         /// </summary>
-        public static VendorBuilder 낿(string connectionName, IList<TradingPlatform.BusinessLayer.SettingItem> settings)
+        public static VendorBuilder Create(string connectionName, IList<TradingPlatform.BusinessLayer.SettingItem> settings)
         {
             if (connectionName.Contains(a.co.낛()))
             {
@@ -108,7 +108,7 @@ namespace 낗
         /// is read with GetValue, without a default, so it is expected to be present in the
         /// settings.
         /// </summary>
-        public virtual VendorBuilder 낿()
+        public virtual VendorBuilder InitConnectionInfo()
         {
             connectionInfo = new BinanceConnectionInfo
             {
@@ -134,7 +134,7 @@ namespace 낗
         /// history page sizes are fixed at 1000. The loader ends a slice on any page that does not
         /// hold exactly that many items.
         /// </summary>
-        public virtual VendorBuilder 낒()
+        public virtual VendorBuilder InitVendorSettings()
         {
             vendorSettings = new BinanceVendorSettings
             {
@@ -169,7 +169,7 @@ namespace 낗
         /// everything that receives it (stream configs, adapters, context) gets null. This must run
         /// after the options are built, and before the stream configs and the context are built.
         /// </summary>
-        public VendorBuilder 낭()
+        public VendorBuilder InitDebugLogger()
         {
             if (vendorSettings.IsTraceLogsEnabled)
             {
@@ -179,7 +179,7 @@ namespace 낗
             return this;
         }
 
-        public virtual VendorBuilder 냶()
+        public virtual VendorBuilder InitStreamAdapterFactories()
         {
             marketDataAdapterFactory = new StreamConnectionManager.Business.StreamAdapterFactory(CreateMarketDataAdapter);
             tradingAdapterFactory = new StreamConnectionManager.Business.StreamAdapterFactory(CreateTradingAdapter);
@@ -193,7 +193,7 @@ namespace 낗
         /// hours. Keys whose topic equals the excluded topic are never re-subscribed after a
         /// reconnect.
         /// </summary>
-        public virtual VendorBuilder 냎()
+        public virtual VendorBuilder InitStreamConnectionManagerConfigs()
         {
             marketDataConfig = new StreamConnectionManager.Models.StreamConnectionManagerConfig
             {
@@ -218,12 +218,12 @@ namespace 낗
             return this;
         }
 
-        public virtual VendorBuilder 냯()
+        public virtual VendorBuilder InitTradingApiClient()
         {
             return this;
         }
 
-        public virtual VendorBuilder 냬()
+        public virtual VendorBuilder InitContext()
         {
             // The context gets delegates rather than data, so tickers are fetched on demand with
             // whatever token the caller supplies.
@@ -241,7 +241,7 @@ namespace 낗
         /// Needs the trading client, the context and the trading stream config to be built already.
         /// A null here is captured as is.
         /// </summary>
-        public virtual VendorBuilder 낷()
+        public virtual VendorBuilder InitAccountStreamProcessor()
         {
             accountStreamProcessor = new SpotListenKeyUserDataStream(tradingApiClient, context, tradingConfig);
 
@@ -251,7 +251,7 @@ namespace 낗
         /// <summary>
         /// Snapshot of the current fields. Anything not yet built appears as null.
         /// </summary>
-        public BinanceVendorServices 너()
+        public BinanceVendorServices Build()
         {
             return new BinanceVendorServices
             {
@@ -272,7 +272,7 @@ namespace 낗
         /// <summary>
         /// A spot symbol counts as usable unless its status is one of three excluded values.
         /// </summary>
-        private protected bool 낿(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
+        private protected bool IsSpotSymbolActive(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
         {
             return symbol.Status != a.co.넌넅() && symbol.Status != a.co.넌냑() && symbol.Status != a.co.넌나();
         }
@@ -281,7 +281,7 @@ namespace 낗
         /// A contract symbol counts only if its contract status is one of two accepted values. This
         /// is the opposite of the spot test, which rejects listed values.
         /// </summary>
-        private protected bool 낒(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
+        private protected bool IsContractActive(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
         {
             var contractStatus = symbol.ContractStatus;
 
@@ -292,7 +292,7 @@ namespace 낗
         /// Either margin list may be null before it is loaded. A null list counts as "not on
         /// margin", not as an error.
         /// </summary>
-        private protected bool 낭(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
+        private protected bool IsMarginSymbol(BinanceAPI.Models.MarketData.BinanceSymbol symbol)
         {
             if (context.Cache.CrossMarginPairs is { } crossMarginPairs
                 && crossMarginPairs.Contains(symbol.Name))
@@ -309,12 +309,12 @@ namespace 낗
             return false;
         }
 
-        private protected BinanceOrderBookProvider 난()
+        private protected BinanceOrderBookProvider CreateOrderBookProvider()
         {
             return new BinanceOrderBookProvider(marketDataApiClient, context, factory);
         }
 
-        private protected BinanceOrderBookProvider 냣()
+        private protected BinanceOrderBookProvider CreateFuturesOrderBookProvider()
         {
             return new FuturesOrderBookProvider(marketDataApiClient, context, factory);
         }
