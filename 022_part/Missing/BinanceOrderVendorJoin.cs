@@ -10,7 +10,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
-/// 022 USDT-M futures: what the futures trading vendor (BinanceOrderVendor) calls in another form than 021 and 077
+/// USDT-M futures: what the futures trading vendor (BinanceOrderVendor) calls in another form than 021 and 077
 /// write it: the clients' requests without a priority (the vendor's requests go at high priority, as the trading
 /// base's do), pushes to its symbol vendor, and the futures position helpers (key, open, merge). Written from those
 /// calls.

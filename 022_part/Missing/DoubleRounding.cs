@@ -1,4 +1,4 @@
-/// <summary>022: a number rounded to a power of ten (RoundTo(-4): to 0.0001), as the futures account worker shows totals.</summary>
+/// <summary>A number rounded to a power of ten (RoundTo(-4): to 0.0001), as the futures account worker shows totals.</summary>
 internal static class DoubleRounding
 {
     public static double RoundTo(this double value, int powerOfTen)

@@ -131,7 +131,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
             processor.Dispose();
     }
 
-    /// <summary>022 futures: a message of the connection's symbols the trading side pushes (symbol info after leverage changes).</summary>
+    /// <summary>Futures: a message of the connection's symbols the trading side pushes (symbol info after leverage changes).</summary>
     internal void Push(Message message) => this.PushMessage(message);
 
     public override void OnMessage(StreamMetadata stream, object message)

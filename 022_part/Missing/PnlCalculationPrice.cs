@@ -5,6 +5,6 @@ internal enum PnlCalculationPrice
 {
     낒냰낾 = 2,
 
-    /// <summary>022 futures: the mark price (the PnL price setting's default, 1; 2 is the last price).</summary>
+    /// <summary>Futures: the mark price (the PnL price setting's default, 1; 2 is the last price).</summary>
     MarkPrice = 1,
 }

@@ -1,5 +1,5 @@
 /// <summary>
-/// 022: the order settings pick a list item by comparing its value (an object: a number or a text) with the wanted
+/// The order settings pick a list item by comparing its value (an object: a number or a text) with the wanted
 /// one; compared as the values themselves compare (equal values give 0).
 /// </summary>
 internal static class SelectItemValueComparison

@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
-/// 022 futures: what the futures message factory BinanceOrderFactory (and the builders that set its workers) call of the base: the
+/// Futures: what the futures message factory BinanceOrderFactory (and the builders that set its workers) call of the base: the
 /// account and close-order workers, close orders, the futures part of an open order, and the mark price and funding
 /// of a premium index. Written from those callers.
 /// </summary>

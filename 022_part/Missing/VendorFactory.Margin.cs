@@ -5,7 +5,7 @@ using BinanceAPI.Models.Trading;
 using TradingPlatform.BusinessLayer.Integration;
 
 /// <summary>
-/// 022 margin: the messages the margin trading vendor (BinanceMarginVendor) asks the factory for under one name, Build:
+/// Margin: the messages the margin trading vendor (BinanceMarginVendor) asks the factory for under one name, Build:
 /// an open order, the account, a symbol's info.
 /// </summary>
 internal partial class VendorFactory

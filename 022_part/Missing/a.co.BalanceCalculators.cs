@@ -1,4 +1,4 @@
-// 022 balance calculators: the accessors of the hidden string table (class a.co) the futures and margin balance
+// Balance calculators: the accessors of the hidden string table (class a.co) the futures and margin balance
 // calculators and the margin auto-borrowing call, absent as the rest of the table is. Nothing is decoded: each returns a marker made from its own name.
 namespace a;
 

@@ -1,4 +1,4 @@
-// 022 COIN-M and margin: more accessors of the hidden string table (see a.co.cs); each returns a marker made from its
+// COIN-M and margin: more accessors of the hidden string table (see a.co.cs); each returns a marker made from its
 // own name.
 namespace a;
 

@@ -1,4 +1,4 @@
-// 022 futures: the accessors of the hidden string table (class a.co) the USDT-M futures files call, absent as the
+// Futures: the accessors of the hidden string table (class a.co) the USDT-M futures files call, absent as the
 // rest of the table is. Nothing is decoded: each returns a marker made from its own name.
 namespace a;
 

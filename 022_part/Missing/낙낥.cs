@@ -16,7 +16,7 @@ internal static class 낙낥
     public static string 너(BinanceSymbol symbol) => symbol.BaseAsset + "/" + symbol.QuoteAsset;
 
     /// <summary>
-    /// 022 futures: whether a contract is on a non-crypto underlying (it is listed on the second exchange and grouped
+    /// Futures: whether a contract is on a non-crypto underlying (it is listed on the second exchange and grouped
     /// by its underlying). The crypto underlying type's text is a hidden string absent from the sources (a marker here);
     /// a contract that names no underlying type is crypto.
     /// </summary>

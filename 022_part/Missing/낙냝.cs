@@ -51,7 +51,7 @@ internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListe
     private protected void 냶() => this.MarkDisconnected();
 
     /// <summary>
-    /// 022 futures: connects the trading side anew (after its account stream's key expired): disconnect, then connect
+    /// Futures: connects the trading side anew (after its account stream's key expired): disconnect, then connect
     /// with the connection's token, which reloads the account and subscribes its stream again.
     /// </summary>
     private protected void Reconnect()

@@ -12,7 +12,7 @@ internal static class 낙냽
     public static double 냬(IList<SettingItem> additionalParameters)
         => additionalParameters?.GetValueOrDefault(0d, TrailingDeltaSettingName) ?? 0d;
 
-    // 022 futures: the futures order options. Those the part's OrderSettingsExtensions reads are joined to it; the
+    // Futures: the futures order options. Those the part's OrderSettingsExtensions reads are joined to it; the
     // others' setting names are hidden strings absent from the sources (markers made from the reader's name).
 
     /// <summary>Open or reduce-only (the reduce-only radio).</summary>
@@ -32,7 +32,7 @@ internal static class 낙냽
     public static bool 낒(IList<SettingItem> additionalParameters)
         => additionalParameters?.GetValueOrDefault(false, "{낙냽.낒}") ?? false;
 
-    // 022 margin: the margin order's options, under the setting names the margin balance calculator tells them by.
+    // Margin: the margin order's options, under the setting names the margin balance calculator tells them by.
 
     /// <summary>The margin type (cross or isolated).</summary>
     public static string 냯(IList<SettingItem> additionalParameters) => additionalParameters?.GetValueOrDefault<string>(null, a.co.낒냍());

@@ -32,7 +32,7 @@ internal static class 낙넊
     /// </summary>
     public static IReadOnlyDictionary<string, string> ErrorsMap { get; } = new Dictionary<string, string>();
 
-    /// <summary>022 futures: the exchange's timing of perpetual contracts.</summary>
+    /// <summary>Futures: the exchange's timing of perpetual contracts.</summary>
     public static class 낷
     {
         /// <summary>Funding is settled every 8 hours.</summary>

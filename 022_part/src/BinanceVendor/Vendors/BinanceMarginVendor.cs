@@ -188,7 +188,7 @@ namespace BinanceVendor.Vendors
 
         #region Override methods
 
-        // 022: the margin account's balances (the account info Connect and the repeater load) reach the platform, as the
+        // The margin account's balances (the account info Connect and the repeater load) reach the platform, as the
         // spot vendor's do; nothing gave them before (the account showed none).
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
         {
@@ -196,7 +196,7 @@ namespace BinanceVendor.Vendors
             return Context.Cache.AccountInfo?.Balances?.Select(b => Factory.낿(b)).ToList() ?? new List<MessageCryptoAssetBalances>();
         }
 
-        // 022: a balance update of the account stream (a fill, a cancel) reaches the platform, as the spot vendor's does.
+        // A balance update of the account stream (a fill, a cancel) reaches the platform, as the spot vendor's does.
         private protected override void 낿(BinanceAccountUpdate accountUpdate)
         {
             base.낿(accountUpdate);

@@ -19,7 +19,7 @@ namespace BinanceVendor.Business.Factories.Workers
         public BinanceCloseOrderWorker(VendorContext vendor) => this.vendor = vendor;
 
         /// <summary>
-        /// Side and position side both follow parameters.Side; when NettingType is 3 a single fixed
+        /// Side and position side both follow parameters.Side; when NettingType is OnePosition a single fixed
         /// position side is used instead.
         /// </summary>
         public virtual BinanceNewOrderQueryParams Create(BinanceCloseOrderParameters parameters) => new BinanceNewOrderQueryParams
@@ -28,7 +28,7 @@ namespace BinanceVendor.Business.Factories.Workers
             Side = parameters.Side == Side.Buy ? a.co.낒낮() : a.co.낭냆(),
             TimeInForce = a.co.낭냖(),
             ClosePosition = true,
-            PositionSide = vendor.Cache.NettingType == (NettingType)3 ? a.co.낭낽() : parameters.Side == Side.Buy ? a.co.낭낦() : a.co.낭낸(),
+            PositionSide = vendor.Cache.NettingType == NettingType.OnePosition ? a.co.낭낽() : parameters.Side == Side.Buy ? a.co.낭낦() : a.co.낭낸(),
             OrderType = parameters.OrderType,
             WorkingType = vendor.Settings.SlTpTriggerPrice == PnlCalculationPrice.낒냰낾 ? a.co.넍() : a.co.낒냩(),
             StopPrice = parameters.Price,

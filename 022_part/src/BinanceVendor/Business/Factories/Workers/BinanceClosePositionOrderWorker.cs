@@ -26,7 +26,7 @@ namespace BinanceVendor.Business.Factories.Workers
             p.ClosePosition = null;
 
             // ReduceOnly is set only when NettingType is 3.
-            if (vendor.Cache.NettingType == (NettingType)3)
+            if (vendor.Cache.NettingType == NettingType.OnePosition)
                 p.ReduceOnly = true;
 
             return p;
