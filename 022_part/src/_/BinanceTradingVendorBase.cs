@@ -25,9 +25,9 @@ namespace 낗
 	{
 		public IBinanceTradingClient ApiClient { get; init; }
 
-		public 낙.낙냏<BinanceAccountTrade> AccountTradesLoadingStrategy { get; init; }
+		public 낙.IBinanceHistoryLoader<BinanceAccountTrade> AccountTradesLoadingStrategy { get; init; }
 
-		public 낙.낙냏<BinanceOrder> AccountOrdersLoadingStrategy { get; init; }
+		public 낙.IBinanceHistoryLoader<BinanceOrder> AccountOrdersLoadingStrategy { get; init; }
 
 		public BalanceCalculatorFactory BalanceCalculatorFactory { get; init; }
 
@@ -222,12 +222,12 @@ namespace 낗
 
 		public override IList<MessageTrade> GetTrades(TradesHistoryRequestParameters parameters)
 		{
-			낙.낙냏<BinanceAccountTrade> accountTradesLoadingStrategy = this.AccountTradesLoadingStrategy;
+			낙.IBinanceHistoryLoader<BinanceAccountTrade> accountTradesLoadingStrategy = this.AccountTradesLoadingStrategy;
 			if (accountTradesLoadingStrategy == null)
 			{
 				return null;
 			}
-			return (from r in accountTradesLoadingStrategy.낿(new 낙.BinanceHistoryLoadingParameters
+			return (from r in accountTradesLoadingStrategy.Load(new 낙.BinanceHistoryLoadingParameters
 			{
 				From = parameters.From,
 				To = parameters.To,
@@ -245,7 +245,7 @@ namespace 낗
 		/// </summary>
 		public override void GetTrades(TradesHistoryRequestParameters parameters, AccountTradesLoadingCallback callback)
 		{
-			낙.낙냏<BinanceAccountTrade> accountTradesLoadingStrategy = this.AccountTradesLoadingStrategy;
+			낙.IBinanceHistoryLoader<BinanceAccountTrade> accountTradesLoadingStrategy = this.AccountTradesLoadingStrategy;
 			if (accountTradesLoadingStrategy == null || !accountTradesLoadingStrategy.AllowSingleSymbolLoading)
 			{
 				base.GetTrades(parameters, callback);
@@ -253,7 +253,7 @@ namespace 낗
 			}
 			Task.Run(() =>
 			{
-				this.AccountTradesLoadingStrategy?.낿(new 낙.BinanceHistoryLoadingParameters
+				this.AccountTradesLoadingStrategy?.Load(new 낙.BinanceHistoryLoadingParameters
 				{
 					From = parameters.From,
 					To = parameters.To,
@@ -268,12 +268,12 @@ namespace 낗
 
 		public override IList<MessageOrderHistory> GetOrdersHistory(OrdersHistoryRequestParameters parameters)
 		{
-			낙.낙냏<BinanceOrder> accountOrdersLoadingStrategy = this.AccountOrdersLoadingStrategy;
+			낙.IBinanceHistoryLoader<BinanceOrder> accountOrdersLoadingStrategy = this.AccountOrdersLoadingStrategy;
 			if (accountOrdersLoadingStrategy == null)
 			{
 				return null;
 			}
-			return (from r in accountOrdersLoadingStrategy.낿(new 낙.BinanceHistoryLoadingParameters
+			return (from r in accountOrdersLoadingStrategy.Load(new 낙.BinanceHistoryLoadingParameters
 			{
 				From = parameters.From,
 				To = parameters.To,
@@ -662,14 +662,14 @@ namespace 낗
 			if (!string.IsNullOrEmpty(symbolId) && base.Context.Cache.Symbols.TryGetValue(symbolId, out binanceSymbol) && value != default(DateTime) && value2 != default(DateTime))
 			{
 				// The builder pages requests by time window with up to 1000 records each.
-				낙.PagedHistoryLoader<BinanceOrder> operationBuilder = new 낙.PagedHistoryLoader<BinanceOrder>(base.Context, new 낙.낙냲<BinanceOrder>((startTime, endTime, token) => this.ApiClient.GetAllOrdersAsync(new BinanceAccountTradesQueryParams
+				낙.PagedHistoryLoader<BinanceOrder> operationBuilder = new 낙.PagedHistoryLoader<BinanceOrder>(base.Context, new 낙.HistoryRequest<BinanceOrder>((startTime, endTime, token) => this.ApiClient.GetAllOrdersAsync(new BinanceAccountTradesQueryParams
 				{
 					Symbol = symbolId,
 					StartTime = new long?(startTime),
 					EndTime = new long?(endTime),
 					Limit = new int?(1000)
 				}, BinanceRequestPriority.Normal, token)), 1000);
-				foreach (BinanceOrder binanceOrder in operationBuilder.낿(new 낙.BinanceHistoryLoadingParameters
+				foreach (BinanceOrder binanceOrder in operationBuilder.Load(new 낙.BinanceHistoryLoadingParameters
 				{
 					From = value,
 					To = value2,
@@ -742,14 +742,14 @@ namespace 낗
 			BinanceSymbol binanceSymbol;
 			if (!string.IsNullOrEmpty(symbolId) && base.Context.Cache.Symbols.TryGetValue(symbolId, out binanceSymbol) && value != default(DateTime) && value2 != default(DateTime))
 			{
-				낙.PagedHistoryLoader<BinanceAccountTrade> operationBuilder = new 낙.PagedHistoryLoader<BinanceAccountTrade>(base.Context, new 낙.낙냲<BinanceAccountTrade>((startTime, endTime, token) => this.ApiClient.GetAccountTradesAsync(new BinanceAccountTradesQueryParams
+				낙.PagedHistoryLoader<BinanceAccountTrade> operationBuilder = new 낙.PagedHistoryLoader<BinanceAccountTrade>(base.Context, new 낙.HistoryRequest<BinanceAccountTrade>((startTime, endTime, token) => this.ApiClient.GetAccountTradesAsync(new BinanceAccountTradesQueryParams
 				{
 					Symbol = symbolId,
 					StartTime = new long?(startTime),
 					EndTime = new long?(endTime),
 					Limit = new int?(1000)
 				}, BinanceRequestPriority.Normal, token)), 1000);
-				foreach (BinanceAccountTrade binanceAccountTrade in operationBuilder.낿(new 낙.BinanceHistoryLoadingParameters
+				foreach (BinanceAccountTrade binanceAccountTrade in operationBuilder.Load(new 낙.BinanceHistoryLoadingParameters
 				{
 					From = value,
 					To = value2,

@@ -232,7 +232,7 @@ namespace 낗
             // a start time of 0 is raised to now minus 15,552,000,000 ms.
             long reserveHistoryTimeMs = (long)TimeSpan.FromDays(180).TotalMilliseconds;
 
-            낙.낙냫<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
+            낙.SymbolHistoryRequest<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
                 // The request is cancelled either when the connection closes or by the caller's
                 // token, whichever comes first.
@@ -256,7 +256,7 @@ namespace 낗
                 return task;
             };
 
-            낙.낙냫<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
+            낙.SymbolHistoryRequest<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
                 var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
                 startTime = Math.Max(startTime, Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds() - reserveHistoryTimeMs);

@@ -183,7 +183,7 @@ namespace 낗
 
 
             // Unlike coin futures, the start time here is passed through without clamping.
-            낙.낙냫<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
+            낙.SymbolHistoryRequest<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
                 var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
 
@@ -200,7 +200,7 @@ namespace 낗
                 return task;
             };
 
-            낙.낙냫<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
+            낙.SymbolHistoryRequest<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
                 var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
 

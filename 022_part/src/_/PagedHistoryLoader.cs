@@ -15,16 +15,16 @@ namespace 낙
     /// load order. Runs lazily: nothing is requested until enumeration starts, and stopping early
     /// skips the remaining requests and the progress reports.
     /// </summary>
-    internal class PagedHistoryLoader<T0> : 낙냏<T0>
+    internal class PagedHistoryLoader<T0> : IBinanceHistoryLoader<T0>
         where T0 : IBinanceUniqueObject
     {
         private readonly VendorContext context;
-        private readonly 낙냲<T0> itemsLoader;
+        private readonly HistoryRequest<T0> itemsLoader;
         private readonly int requestLimit;
 
         public PagedHistoryLoader(
             VendorContext context,
-            낙냲<T0> itemsLoader,
+            HistoryRequest<T0> itemsLoader,
             int requestLimit)
         {
             this.context = context;
@@ -34,7 +34,7 @@ namespace 낙
 
         public bool AllowSingleSymbolLoading => false;
 
-        public IEnumerable<T0> 낿(BinanceHistoryLoadingParameters request)
+        public IEnumerable<T0> Load(BinanceHistoryLoadingParameters request)
         {
             var logger = context.Logger;
 

@@ -13,13 +13,13 @@ using Math = System.Math;
 /// </summary>
 internal class SymbolHistoryCache<T> : IDisposable where T : IBinanceUniqueObject
 {
-    private readonly 낙냫<T> _loader;
+    private readonly SymbolHistoryRequest<T> _loader;
     private readonly TimeSpan _chunkSpan;
     private readonly int _pageLimit;
     private readonly ConcurrentDictionary<string, CacheEntry> _cacheEntries;
     private readonly ConcurrentDictionary<string, Task<T[]>> _runningTasks;
 
-    public SymbolHistoryCache(낙냫<T> loader, TimeSpan chunkSpan, int pageLimit)
+    public SymbolHistoryCache(SymbolHistoryRequest<T> loader, TimeSpan chunkSpan, int pageLimit)
     {
         _loader = loader;
         _chunkSpan = chunkSpan;

@@ -10,8 +10,8 @@ using 낗;
 /// </summary>
 internal class SymbolHistoryLoader<T>(
     VendorContext context,
-    낙냫<T> loader,
-    int limit) : 낙냏<T>
+    SymbolHistoryRequest<T> loader,
+    int limit) : IBinanceHistoryLoader<T>
     where T : IBinanceUniqueObject
 {
     private readonly 낙낛<T> periodLoader = new(loader, context.Settings.UserTradesLoadingPeriod, limit);
@@ -27,7 +27,7 @@ internal class SymbolHistoryLoader<T>(
 
     public bool AllowSingleSymbolLoading => true;
 
-    public IEnumerable<T> 낿(BinanceHistoryLoadingParameters request)
+    public IEnumerable<T> Load(BinanceHistoryLoadingParameters request)
     {
         List<BinanceSymbol> symbols = [.. context.Cache.Symbols.Values
             .Where(symbol => request.SymbolIds == null || request.SymbolIds.Contains(symbol.Name))];
