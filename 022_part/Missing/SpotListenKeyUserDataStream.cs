@@ -23,7 +23,7 @@ internal class SpotListenKeyUserDataStream : ListenKeyUserDataStream
         this.config = config;
     }
 
-    public override StreamConnectionManagerConfig 낿(CancellationToken cancellationToken)
+    public override StreamConnectionManagerConfig CreateConfig(CancellationToken cancellationToken)
     {
         this.context.Cache.ListenKey = 낙.낙내.낿(this.client.CreateListenKeyAsync(BinanceRequestPriority.High, cancellationToken), out _);
         return this.config;

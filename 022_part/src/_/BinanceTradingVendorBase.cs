@@ -35,7 +35,7 @@ namespace 낗
 
 		public bool IsGttAllowed { get; init; }
 
-		public 낙.낙냅 AccountStreamProcessor { get; init; }
+		public 낙.IBinanceStreamConnection AccountStreamProcessor { get; init; }
 
 		protected BinanceTradingVendorBase(StreamConnectionManagerConfig config) : base(config)
 		{
@@ -64,7 +64,7 @@ namespace 낗
 				streamProcessor.UnsubscribeStreamsAction = new Action<StreamMetadata[], Action>(this.낒);
 			}
 			connectingProgress.Report(a.co.낭낮());
-			낒냰냬 = this.AccountStreamProcessor.낿(cancellationToken);
+			낒냰냬 = this.AccountStreamProcessor.CreateConfig(cancellationToken);
 			if (cancellationToken.IsCancellationRequested)
 			{
 				return ConnectionResult.CreateCancelled(a.co.낰());
@@ -108,14 +108,14 @@ namespace 낗
 				}
 			}
 			connectingProgress.Report(a.co.넌낭());
-			this.AccountStreamProcessor.낒(cancellationToken);
+			this.AccountStreamProcessor.Start(cancellationToken);
 			this.messageProcessor.Start();
 			return ConnectionResult.CreateSuccess(a.co.낰(), null);
 		}
 
 		public override void Disconnect()
 		{
-			this.AccountStreamProcessor.낿();
+			this.AccountStreamProcessor.Stop();
 			this.messageProcessor.Stop();
 			base.Disconnect();
 		}
@@ -1177,7 +1177,7 @@ namespace 낗
 		private void CheckAccountStream(CancellationToken token)
 		{
 			BinanceError binanceError;
-			this.AccountStreamProcessor.낿(token, out binanceError);
+			this.AccountStreamProcessor.Connect(token, out binanceError);
 			if (binanceError != null)
 			{
 				this.냶();

@@ -24,7 +24,7 @@ namespace 낗
         private protected BinanceVendorSettings vendorSettings;
         private protected VendorContext context;
         private protected VendorFactory factory;
-        private protected 낙냅 accountStreamProcessor;
+        private protected IBinanceStreamConnection accountStreamProcessor;
         private protected TradingPlatform.DataLayer.ExternalMarketDataVendor.ExternalMarketDataVendor externalMarketDataVendor;
         private protected TradingPlatform.BusinessLayer.Integration.ISymbolVendor symbolVendor;
         private protected TradingPlatform.BusinessLayer.Integration.IQuoteVendor quoteVendor;

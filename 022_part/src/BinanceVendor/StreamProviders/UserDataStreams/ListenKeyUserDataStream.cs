@@ -22,7 +22,7 @@ internal abstract class ListenKeyUserDataStream : UserDataStreamBase
 		this._connectionManagerConfig = connectionManagerConfig;
 	}
 
-	public override void 낒(CancellationToken cancellationToken)
+	public override void Start(CancellationToken cancellationToken)
 	{
 		var signal = new ManualResetEventSlim();
 		// This throws if no listen key is cached, so the key must be obtained before subscribing.
@@ -35,7 +35,7 @@ internal abstract class ListenKeyUserDataStream : UserDataStreamBase
 	}
 
 	/// <inheritdoc />
-	public override void 낿()
+	public override void Stop()
 	{
 		if (this._context.Cache.ListenKey == null)
 		{
@@ -54,7 +54,7 @@ internal abstract class ListenKeyUserDataStream : UserDataStreamBase
 		}
 	}
 
-	public override void 낿(CancellationToken cancellationToken, out BinanceError? error)
+	public override void Connect(CancellationToken cancellationToken, out BinanceError? error)
 	{
 		// The keep-alive ping passes the key even when it is null. Any failure is returned through
 		// error instead of being thrown.

@@ -25,17 +25,17 @@ internal class MarginUserDataStream : UserDataStreamBase
 	}
 
 	/// <inheritdoc />
-	public override StreamConnectionManagerConfig 낿(CancellationToken cancellationToken)
+	public override StreamConnectionManagerConfig CreateConfig(CancellationToken cancellationToken)
 	{
 		return this._cm;
 	}
 
-	public override void 낒(CancellationToken cancellationToken)
+	public override void Start(CancellationToken cancellationToken)
 	{
 		Receive(cancellationToken);
 	}
 
-	public override void 낿()
+	public override void Stop()
 	{
 		if (string.IsNullOrEmpty(_token?.Token))
 		{
@@ -45,7 +45,7 @@ internal class MarginUserDataStream : UserDataStreamBase
 		var listenTokenStream = new StreamMetadata { Name = _token.Token, Topic = a.co.냎냼() };
 		UnsubscribeStreamsAction!(new[] { listenTokenStream }, null);
 	}
-	public override void 낿(CancellationToken cancellationToken, out BinanceError? error)
+	public override void Connect(CancellationToken cancellationToken, out BinanceError? error)
 	{
 		try
 		{

@@ -22,13 +22,13 @@ internal class SpotUserDataStream : UserDataStreamBase
 	}
 
 	/// <inheritdoc />
-	public override StreamConnectionManagerConfig 낿(CancellationToken cancellationToken)
+	public override StreamConnectionManagerConfig CreateConfig(CancellationToken cancellationToken)
 	{
 		return _connectionManagerConfig;
 	}
 
 	/// <inheritdoc />
-	public override void 낒(CancellationToken cancellationToken)
+	public override void Start(CancellationToken cancellationToken)
 	{
 		// This blocks until the subscription is confirmed or the token is cancelled.
 		var signal = new ManualResetEventSlim();
@@ -41,7 +41,7 @@ internal class SpotUserDataStream : UserDataStreamBase
 		signal.Wait(cancellationToken);
 	}
 
-	public override void 낿()
+	public override void Stop()
 	{
 		//NOTE: В отличии от UmCurrent и CmCurrent СПОТ не принимает listenToken, поэтому я использовал ApiKey (Куда его по факту и отправляется)
 		//https://github.com/binance/binance-spot-api-docs/blob/master/user-data-stream.md#user-data-stream-requests
@@ -53,7 +53,7 @@ internal class SpotUserDataStream : UserDataStreamBase
 	/// <summary>
 	/// There is no token to keep alive, so the connection check always reports no error.
 	/// </summary>
-	public override void 낿(CancellationToken cancellationToken, out BinanceError? error)
+	public override void Connect(CancellationToken cancellationToken, out BinanceError? error)
 	{
 		error = null;
 	}

@@ -7,7 +7,7 @@ namespace BinanceVendor.StreamProviders.UserDataStreams;
 /// <summary>
 /// Базовый класс для потоков данных об обновлениях пользовательских данных.
 /// </summary>
-internal abstract class UserDataStreamBase : 낙냅
+internal abstract class UserDataStreamBase : IBinanceStreamConnection
 {
 	#region Construnctor and destructor
 
@@ -28,21 +28,21 @@ internal abstract class UserDataStreamBase : 낙냅
 	public Action<StreamMetadata[], Action?>? UnsubscribeStreamsAction { get; set; }
 
 	#region Implementation of abstract members.
-	public abstract StreamConnectionManagerConfig 낿(CancellationToken cancellationToken);
+	public abstract StreamConnectionManagerConfig CreateConfig(CancellationToken cancellationToken);
 
 	/// <summary>
 	/// Подписывается на поток через SubscribeStreamsAction.
 	/// </summary>
-	public abstract void 낒(CancellationToken cancellationToken);
+	public abstract void Start(CancellationToken cancellationToken);
 
 	/// <summary>
 	/// Вызывается при закрытии потока.
 	/// </summary>
-	public abstract void 낿();
+	public abstract void Stop();
 
 	/// <summary>
 	/// Проверка соединения на текущий момент.
 	/// </summary>
-	public abstract void 낿(CancellationToken cancellationToken, out BinanceError? error);
+	public abstract void Connect(CancellationToken cancellationToken, out BinanceError? error);
 	#endregion
 }
