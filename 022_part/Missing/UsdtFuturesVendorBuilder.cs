@@ -20,9 +20,9 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
     /// The live USDT-M endpoints (REST, and WebSocket without the stream path the base config appends). Their texts are
     /// hidden strings absent from the sources (markers here); a run points the connection at another server.
     /// </summary>
-    internal static string RestEndpoint { get; set; } = "{UsdtFuturesVendorBuilder.RestEndpoint}";
+    internal static string RestEndpoint { get; set; } = "{낗냖.RestEndpoint}";
 
-    internal static string WssEndpoint { get; set; } = "{UsdtFuturesVendorBuilder.WssEndpoint}";
+    internal static string WssEndpoint { get; set; } = "{낗냖.WssEndpoint}";
 
     public UsdtFuturesVendorBuilder(IList<SettingItem> settings)
         : base(settings)

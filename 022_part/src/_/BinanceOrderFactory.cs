@@ -27,7 +27,7 @@ namespace 낗
             // The order of checks matters: later checks apply only to symbols that passed the
             // earlier ones.
             if (!symbol.ContractType.Contains(Strings.냶낙())) { return SymbolType.Futures; }
-            if (!낙.낙낥.난(symbol)) { return SymbolType.Swap; }
+            if (!낙.BinanceSymbolInfo.난(symbol)) { return SymbolType.Swap; }
             if (Array.Exists(underlyingGroups, s => s.Item1 == symbol.UnderlyingType)) { return SymbolType.Commodities; }
             if (symbol.UnderlyingType == Strings.냶낗()) { return SymbolType.Equities; }
             if (symbol.UnderlyingType == Strings.냶냕()) { return SymbolType.Indexes; }
@@ -44,7 +44,7 @@ namespace 낗
                     int i = Array.FindIndex(underlyingGroups, s => s.Item1 == symbol.UnderlyingType);
                     return new MessageSymbolGroup() { Id = symbol.UnderlyingType, GroupName = underlyingGroups[i].Item2, SortIndex = i };
                 case SymbolType.Swap:
-                    if (!낙.낙낥.난(symbol))
+                    if (!낙.BinanceSymbolInfo.난(symbol))
                     {
                         int j = Array.IndexOf(quoteAssetOrder, symbol.QuoteAsset);
                         // Listed quote assets sort in array order. Any other asset sorts after
@@ -63,7 +63,7 @@ namespace 낗
             msg.Name = symbol.Name;
             msg.Description = msg.Description + Strings.냽() + (isPerpetual ? Strings.냶냞() : Strings.냶냀());
 
-            if (낙.낙낥.난(symbol))
+            if (낙.BinanceSymbolInfo.난(symbol))
             {
                 msg.ExchangeId = Strings.냶냼();
             }
@@ -266,7 +266,7 @@ namespace 낗
             var isStopOrder = parameters.OrderTypeId == Strings.낭너() || parameters.OrderTypeId == Strings.냅();
             if (isStopOrder) { result.StopPrice = (decimal)parameters.TriggerPrice; }
 
-            var orderType = 낙.낙냽.낭(parameters.AdditionalParameters);
+            var orderType = 낙.OrderAdditionalParameters.낭(parameters.AdditionalParameters);
             // A missing key counts as not reduce-only.
             bool reduceOnly = parameters.AdditionalParameters.TryGetValue(Strings.낒낵(), out bool value) && value;
 
@@ -288,7 +288,7 @@ namespace 낗
                     result.ReduceOnly = true;
                 }
             }
-            var workingType = 낙.낙냽.넌(parameters.AdditionalParameters);
+            var workingType = 낙.OrderAdditionalParameters.넌(parameters.AdditionalParameters);
             if (parameters.OrderTypeId == Strings.냅() || parameters.OrderTypeId == Strings.낭너() || parameters.OrderTypeId == Strings.낭냭())
             {
                 decimal markPrice = 0;
@@ -353,13 +353,13 @@ namespace 낗
             else if (parameters.OrderTypeId == Strings.낭낤())
             {
                 result.OrderType = Strings.낭낷();
-                result.ActivationPrice = (decimal)낙.낙냽.냎(parameters.AdditionalParameters);
-                result.CallbackRate = (decimal)낙.낙냽.낰(parameters.AdditionalParameters);
+                result.ActivationPrice = (decimal)낙.OrderAdditionalParameters.냎(parameters.AdditionalParameters);
+                result.CallbackRate = (decimal)낙.OrderAdditionalParameters.낰(parameters.AdditionalParameters);
                 result.WorkingType = workingType;
             }
             // The good-till-date field is set only for this time-in-force, and it needs the
             // expiration in Unix milliseconds.
-            if(낙.낙냽.낒(parameters.AdditionalParameters))
+            if(낙.OrderAdditionalParameters.낒(parameters.AdditionalParameters))
             {
                 result.TimeInForce = Strings.낭냴();
             }

@@ -21,7 +21,7 @@ using 낙;
 
 namespace 낗
 {
-	internal class BinanceTradingVendorBase : 낙.낙냝
+	internal class BinanceTradingVendorBase : 낙.TradingVendorBase
 	{
 		public IBinanceTradingClient ApiClient { get; init; }
 
@@ -423,7 +423,7 @@ namespace 낗
 				// and 10 and the empty third slice is skipped.
 				if (request.OrderType.Id == a.co.낒넀() && base.Context.Cache.Symbols.TryGetValue(request.SymbolId, out binanceSymbol))
 				{
-					double num = 낙.낙낥.낣(binanceSymbol);
+					double num = 낙.BinanceSymbolInfo.낣(binanceSymbol);
 					if (!double.IsNaN(num) && num < request.Quantity)
 					{
 						int num2 = (int)(request.Quantity / num) + 1;
@@ -689,7 +689,7 @@ namespace 낗
 					낙.낙냨.Current.낿(base.Context.VendorName, binanceOrder.ClientOrderId, out clientOrderId);
 					ReportRow row = new ReportRow();
 					row.AddCell(dateTime, new DateTimeFormattingDescription(dateTime));
-					row.AddCell(낙.낙낥.너(binanceSymbol), null);
+					row.AddCell(낙.BinanceSymbolInfo.너(binanceSymbol), null);
 					row.AddCell(binanceOrder.OrderId, null);
 					row.AddCell(clientOrderId, null);
 					row.AddCell(binanceOrder.Side, null);
@@ -762,7 +762,7 @@ namespace 낗
 					row.AddCell(dateTime, new DateTimeFormattingDescription(dateTime));
 					row.AddCell(binanceAccountTrade.Id, null);
 					row.AddCell(binanceAccountTrade.OrderId, null);
-					row.AddCell(낙.낙낥.너(binanceSymbol), null);
+					row.AddCell(낙.BinanceSymbolInfo.너(binanceSymbol), null);
 					row.AddCell(binanceAccountTrade.Side, null);
 					row.AddCell((double)binanceAccountTrade.Price, new PriceFormattingDescription((double)binanceAccountTrade.Price, symbolId));
 					row.AddCell((double)binanceAccountTrade.Quantity, new VolumeFormattingDescription((double)binanceAccountTrade.Quantity, symbolId));

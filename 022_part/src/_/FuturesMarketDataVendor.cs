@@ -151,7 +151,7 @@ namespace 낗
             var result = base.GetExchanges(token);
             // The base list is renamed and a second exchange is added only when some cached symbol
             // passes this filter. This code assumes the base result holds at least one exchange.
-            if (!this.Context.Cache.Symbols.Values.Any(낙낥.난))
+            if (!this.Context.Cache.Symbols.Values.Any(BinanceSymbolInfo.난))
             {
                 return result;
             }

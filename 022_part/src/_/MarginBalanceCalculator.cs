@@ -42,8 +42,8 @@ internal class MarginBalanceCalculator : MultiAssetBalanceCalculator
 	/// <inheritdoc />
 	protected override void PopulateAction(SettingItem[] orderSettings, OrderRequestParameters? requestParameters)
 	{
-		this._marginType = 낙냽.냯(orderSettings);
-		this._sideEffectType = 낙냽.냶(orderSettings);
+		this._marginType = OrderAdditionalParameters.냯(orderSettings);
+		this._sideEffectType = OrderAdditionalParameters.냶(orderSettings);
 		base.PopulateAction(orderSettings, requestParameters);
 	}
 
@@ -54,13 +54,13 @@ internal class MarginBalanceCalculator : MultiAssetBalanceCalculator
 		// total and recalculates. Other settings go to the base handler.
 		if (settingName == a.co.낒냍())
 		{
-			this._marginType = 낙냽.냯(RequestParameters.AdditionalParameters);
+			this._marginType = OrderAdditionalParameters.냯(RequestParameters.AdditionalParameters);
 			base.UpdateTotalLink();
 			base.Recalculate();
 		}
 		else if (settingName == a.co.낒낖())
 		{
-			_sideEffectType = 낙냽.냶(RequestParameters.AdditionalParameters);
+			_sideEffectType = OrderAdditionalParameters.냶(RequestParameters.AdditionalParameters);
 			base.UpdateTotalLink();
 			base.Recalculate();
 		}

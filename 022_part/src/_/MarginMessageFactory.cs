@@ -162,8 +162,8 @@ namespace 낗
         }
         public override BinanceNewOrderQueryParams 낿(OrderRequestParameters parameters) {
             var query = base.낿(parameters);
-            query.SideEffectType = 낙.낙냽.냶(parameters.AdditionalParameters);
-            query.IsIsolated = 낙.낙냽.냯(parameters.AdditionalParameters) == a.co.낒냨();
+            query.SideEffectType = 낙.OrderAdditionalParameters.냶(parameters.AdditionalParameters);
+            query.IsIsolated = 낙.OrderAdditionalParameters.냯(parameters.AdditionalParameters) == a.co.낒냨();
             // Auto-borrow upgrade: when the chosen side effect matches this value and the order
             // needs more than is available, the side effect is switched to the borrowing one.
             if (낒넆냗.Settings.UseAutoBorrowing && query.SideEffectType == a.co.낒넊() && maxBorrowableCalculator != null) {

@@ -14,7 +14,7 @@ namespace 낗
                 query.Quantity = null;
                 query.QuoteQuantity = (decimal)parameters.Total;
             }
-            double trailingDelta = 낙.낙냽.냬(parameters.AdditionalParameters);
+            double trailingDelta = 낙.OrderAdditionalParameters.냬(parameters.AdditionalParameters);
             // The delta is scaled by 100, e.g. 1.5 becomes 150; zero or negative values leave it
             // unset.
             if (trailingDelta > 0) {

@@ -50,8 +50,8 @@ internal class BinanceFactoryAccountWorker : IBinanceFactoryWorker<VendorContext
             // In isolated mode only the two named settlement assets are summed; cross mode sums
             // every asset. Rounded to 4 decimals for display.
             balance = context.Cache.MarginMode == Resources.MarginModeIsolated
-                ? 낙넍.낿(context, b => b.WalletBalance, Resources.Usdt, Resources.Bnfcr).RoundTo(-4)
-                : 낙넍.낿(context, b => b.WalletBalance).RoundTo(-4);
+                ? AccountBalanceTotals.낿(context, b => b.WalletBalance, Resources.Usdt, Resources.Bnfcr).RoundTo(-4)
+                : AccountBalanceTotals.낿(context, b => b.WalletBalance).RoundTo(-4);
         }
 
         var result = new MessageAccount
@@ -270,7 +270,7 @@ internal class BinanceFactoryAccountWorker : IBinanceFactoryWorker<VendorContext
             DataType = ComparingType.Colorfull,
             FormatingType = AdditionalInfoItemFormatingType.Price,
             SortIndex = -10,
-            Value = 낙넍.낿(source, b => b.WalletBalance).RoundTo(-4)
+            Value = AccountBalanceTotals.낿(source, b => b.WalletBalance).RoundTo(-4)
         });
 
         target.AccountAdditionalInfo.Add(new AdditionalInfoItem
@@ -282,8 +282,8 @@ internal class BinanceFactoryAccountWorker : IBinanceFactoryWorker<VendorContext
             FormatingType = AdditionalInfoItemFormatingType.Price,
             SortIndex = -5,
             Value = source.Cache.MarginMode == Resources.MarginModeIsolated
-                ? 낙넍.낿(source, b => b.MarginBalance, Resources.Usdt, Resources.Bnfcr).RoundTo(-4)
-                : 낙넍.낿(source, b => b.WalletBalance + b.UnrealizedProfit).RoundTo(-4)
+                ? AccountBalanceTotals.낿(source, b => b.MarginBalance, Resources.Usdt, Resources.Bnfcr).RoundTo(-4)
+                : AccountBalanceTotals.낿(source, b => b.WalletBalance + b.UnrealizedProfit).RoundTo(-4)
         });
 
         target.AccountAdditionalInfo.Add(new AdditionalInfoItem

@@ -3,7 +3,7 @@ namespace 낙;
 using BinanceAPI.Models.Trading;
 
 /// <summary>Sums of the futures account's asset balances (the futures account worker's totals).</summary>
-internal static class 낙넍
+internal static class AccountBalanceTotals
 {
     /// <summary>The sum of a value over the account's assets, or over the named assets only; 0 before the account is loaded.</summary>
     public static double 낿(VendorContext context, Func<BinanceAccountBalance, double> value, params string[] assets)

@@ -3,7 +3,7 @@ namespace 낙;
 using TradingPlatform.BusinessLayer;
 
 /// <summary>Reads order options from an order's additional parameters.</summary>
-internal static class 낙냽
+internal static class OrderAdditionalParameters
 {
     /// <summary>The setting's name is a hidden string absent from the sources: a marker made from this reader's name.</summary>
     private static string TrailingDeltaSettingName => "{낙냽.냬}";

@@ -13,12 +13,12 @@ using TradingPlatform.BusinessLayer.Integration;
 /// from its account stream processor (낒냰냬) before it connects. The subclass subscribes and unsubscribes the account's
 /// streams through 낿/낒 and gets their messages in OnMessage.
 /// </summary>
-internal abstract class 낙냝 : BinanceVendorBase, ITradingVendor, IStreamListener
+internal abstract class TradingVendorBase : BinanceVendorBase, ITradingVendor, IStreamListener
 {
     /// <summary>The config of the account's stream manager (the account stream processor's); the ctor's when not set.</summary>
     private protected StreamConnectionManagerConfig? 낒냰냬;
 
-    protected 낙냝(StreamConnectionManagerConfig config)
+    protected TradingVendorBase(StreamConnectionManagerConfig config)
         : base(config)
     {
     }

@@ -3,7 +3,7 @@ namespace 낙;
 using BinanceAPI.Models.MarketData;
 
 /// <summary>What the trading side reads of an exchange symbol.</summary>
-internal static class 낙낥
+internal static class BinanceSymbolInfo
 {
     /// <summary>The largest quantity one market order may have (the market lot size filter's maximum); NaN when not given.</summary>
     public static double 낣(BinanceSymbol symbol)
