@@ -23,7 +23,7 @@ internal partial class VendorFactory
 
     /// <summary>The exchange's order that closes a position at a price (through the close-order worker).</summary>
     public virtual BinanceNewOrderQueryParams 낿(BinanceCloseOrderParameters parameters)
-        => (this.CloseOrderWorker ?? new BinanceCloseOrderWorker(this.낒넆냗)).Create(parameters);
+        => (this.CloseOrderWorker ?? new BinanceCloseOrderWorker(this.vendorContext)).Create(parameters);
 
     /// <summary>
     /// The futures part of an open order, after its type-specific items: futures orders carry their average fill price

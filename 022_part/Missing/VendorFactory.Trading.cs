@@ -15,13 +15,13 @@ using TradingPlatform.BusinessLayer.Integration;
 internal partial class VendorFactory
 {
     /// <summary>The one account of the connection; its id is the connection's vendor name.</summary>
-    private protected string AccountId => this.낒넆냗.VendorName;
+    private protected string AccountId => this.vendorContext.VendorName;
 
     /// <summary>The account: named as the user chose, else by its id.</summary>
-    public virtual MessageAccount 낿() => this.AccountWorker is { } worker ? this.OwnAccount(worker.Create(this.낒넆냗)) : new MessageCryptoAccount
+    public virtual MessageAccount 낿() => this.AccountWorker is { } worker ? this.OwnAccount(worker.Create(this.vendorContext)) : new MessageCryptoAccount
     {
         AccountId = this.AccountId,
-        AccountName = string.IsNullOrEmpty(this.낒넆냗.Settings?.AccountCustomName) ? this.AccountId : this.낒넆냗.Settings.AccountCustomName,
+        AccountName = string.IsNullOrEmpty(this.vendorContext.Settings?.AccountCustomName) ? this.AccountId : this.vendorContext.Settings.AccountCustomName,
         NettingType = NettingType.None,
     };
 
@@ -53,7 +53,7 @@ internal partial class VendorFactory
             return true;
         }
 
-        return this.낒넆냗.Cache.CrossRate.TryGetCrossRate(from, to, out rate);
+        return this.vendorContext.Cache.CrossRate.TryGetCrossRate(from, to, out rate);
     }
 
     /// <summary>An order of the exchange as the platform's open order.</summary>
@@ -145,7 +145,7 @@ internal partial class VendorFactory
     /// <summary>A status as reports show it: the platform's name of it.</summary>
     public virtual string 낒(string status) => ToStatus(status).ToString();
 
-    private string CachedSymbol(string orderId) => orderId != null && this.낒넆냗.Cache.Orders.TryGetValue(orderId, out var order) ? order.Symbol : null;
+    private string CachedSymbol(string orderId) => orderId != null && this.vendorContext.Cache.Orders.TryGetValue(orderId, out var order) ? order.Symbol : null;
 
     private static Side ToSide(string side) => side == BinanceSide.SELL ? Side.Sell : Side.Buy;
 

@@ -14,11 +14,11 @@ using TradingPlatform.BusinessLayer.Integration;
 /// </summary>
 internal partial class VendorFactory
 {
-    private protected readonly VendorContext 낒넆냗;
+    private protected readonly VendorContext vendorContext;
 
     public VendorFactory(VendorContext context)
     {
-        this.낒넆냗 = context;
+        this.vendorContext = context;
     }
 
     /// <summary>The exchange every symbol of the connection is listed on.</summary>

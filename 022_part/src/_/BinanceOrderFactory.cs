@@ -79,7 +79,7 @@ namespace 낗
             // This text replaces the value when leverage or margin type is not in the cache. Its
             // wording depends on the connection type.
             string group = Strings.냶넄();
-            if(this.낒넆냗.ConnectionSettings.ConnectionType == Strings.냤())
+            if(this.vendorContext.ConnectionSettings.ConnectionType == Strings.냤())
             {
                 group = Strings.냶냮();
             }
@@ -114,7 +114,7 @@ namespace 낗
                 // The leverage editor runs from 1 to the bracket's initial leverage in steps of 1.
                 // The callback delegate is copied now, so assigning it later does not reach
                 // messages already built.
-                if (this.낒넆냗.Cache.CurrentLeverage.TryGetValue(symbol.Name, out var lv))
+                if (this.vendorContext.Cache.CurrentLeverage.TryGetValue(symbol.Name, out var lv))
                 {
                     msg.SymbolAdditionalInfo.Add(new AdditionalInfoItem()
                     {
@@ -166,9 +166,9 @@ namespace 낗
             }
 
             // Margin type is shown only when portfolio margin is off.
-            if (!this.낒넆냗.ConnectionSettings.IsPortfolioMargin)
+            if (!this.vendorContext.ConnectionSettings.IsPortfolioMargin)
             {
-                if (this.낒넆냗.Cache.CurrentMarginType.TryGetValue(symbol.Name, out var mg))
+                if (this.vendorContext.Cache.CurrentMarginType.TryGetValue(symbol.Name, out var mg))
                 {
                     msg.SymbolAdditionalInfo.Add(new AdditionalInfoItem()
                     {
@@ -219,9 +219,9 @@ namespace 낗
             var result = base.낿(trade);
             // Open interest is attached only when its mode is non-zero and a cached value exists
             // for the symbol.
-            if (this.낒넆냗.Settings.OpenInterestMode != 0)
+            if (this.vendorContext.Settings.OpenInterestMode != 0)
             {
-                if (this.낒넆냗.Cache.OpenInterest.TryGetValue(trade.Symbol, out var oi))
+                if (this.vendorContext.Cache.OpenInterest.TryGetValue(trade.Symbol, out var oi))
                 {
                     result.OpenInterest = oi;
                 }
@@ -248,7 +248,7 @@ namespace 낗
                 // Closing a given position needs its cached entry with an entry price. The
                 // quantity comes from the cached amount, with null read as zero, and never from
                 // the request.
-                if (!this.낒넆냗.Cache.Positions.TryGetValue(parameters.PositionId, out var bbp)) { throw new InvalidOperationException(Strings.냶남() + parameters.PositionId); }
+                if (!this.vendorContext.Cache.Positions.TryGetValue(parameters.PositionId, out var bbp)) { throw new InvalidOperationException(Strings.냶남() + parameters.PositionId); }
                 if (bbp.EntryPrice == null) { throw new InvalidOperationException(Strings.냶낺() + parameters.PositionId + Strings.냶낚()); }
                 decimal qty = (decimal)(bbp.Amount ?? 0);
                 // Stop types use the trigger price and all others use the limit price.
@@ -273,7 +273,7 @@ namespace 낗
             // In hedge mode the position side is taken from the order side, and it is swapped when
             // the order only closes. Example: a closing buy targets the opposite side's position.
             // Reduce-only is sent only in the non-hedge branch below.
-            if (this.낒넆냗.Cache.NettingType == NettingType.MultiPosition)
+            if (this.vendorContext.Cache.NettingType == NettingType.MultiPosition)
             {
                 result.PositionSide = parameters.Side == Side.Buy ? Strings.낭낸() : Strings.낭낦();
                 if(orderType == 낙.ReduceOnlyMode.낒냰낲 || reduceOnly)
@@ -298,9 +298,9 @@ namespace 낗
                 {
                     // When the cached ticker is missing, this falls back to the ticker source. If
                     // that fetch fails, bbdb stays null and the price stays zero.
-                    if(!this.낒넆냗.Cache.Tickers.TryGetValue(parameters.Symbol.Id, out var bbdb))
+                    if(!this.vendorContext.Cache.Tickers.TryGetValue(parameters.Symbol.Id, out var bbdb))
                     {
-                        if(this.낒넆냗.Cache.TickerSource.TryGetData(out var bbtk, parameters.CancellationToken))
+                        if(this.vendorContext.Cache.TickerSource.TryGetData(out var bbtk, parameters.CancellationToken))
                         {
                             bbdb = bbtk.FirstOrDefault(s => s.Symbol == parameters.Symbol.Id);
                         }
@@ -312,7 +312,7 @@ namespace 낗
                 }
                 else
                 {
-                    if(this.낒넆냗.Cache.PremiumIndices.TryGetValue(parameters.Symbol.Id, out var bbbeiu))
+                    if(this.vendorContext.Cache.PremiumIndices.TryGetValue(parameters.Symbol.Id, out var bbbeiu))
                     {
                         markPrice = bbbeiu.MarkPrice;
                     }
@@ -423,13 +423,13 @@ namespace 낗
             // updates reuse it. If no valid position is found, PositionId stays null.
             if (order.ClosePosition)
             {
-                if(!this.낒넆냗.Cache.PositionIdByOrderId.TryGetValue(order.OrderId, out var bbq))
+                if(!this.vendorContext.Cache.PositionIdByOrderId.TryGetValue(order.OrderId, out var bbq))
                 {
                     var bbb = new BinancePositionKey(order.Symbol, order.PositionSide);
-                    if(this.낒넆냗.Cache.Positions.TryGetValue(bbb.ToId(), out var bbp) && 낙.낙넉.낒(bbp))
+                    if(this.vendorContext.Cache.Positions.TryGetValue(bbb.ToId(), out var bbp) && 낙.낙넉.낒(bbp))
                     {
                         bbq = bbb.ToId();
-                        this.낒넆냗.Cache.PositionIdByOrderId.Add(order.OrderId, bbq);
+                        this.vendorContext.Cache.PositionIdByOrderId.Add(order.OrderId, bbq);
                     }
                 }
                 message.PositionId = bbq;
@@ -441,7 +441,7 @@ namespace 낗
         {
             // The order-to-position link is dropped when the order closes, so the cache does not
             // keep ids of finished orders.
-            this.낒넆냗.Cache.PositionIdByOrderId.Remove(order.OrderId);
+            this.vendorContext.Cache.PositionIdByOrderId.Remove(order.OrderId);
             return base.낿(order);
         }
 
@@ -460,7 +460,7 @@ namespace 낗
         private PositionImpactType GetPositionImpactType(BinanceExecution execution)
         {
             if(execution.ReduceOnly || execution.ClosePosition) { return PositionImpactType.Close; }
-            if(this.낒넆냗.Cache.Positions.TryGetValue(낿(execution.Symbol, execution.PositionSide), out var bbp) && 낙.낙넉.낒(bbp))
+            if(this.vendorContext.Cache.Positions.TryGetValue(낿(execution.Symbol, execution.PositionSide), out var bbp) && 낙.낙넉.낒(bbp))
             {
                 return ((bbp.Amount > 0 ? Strings.낒낮() : Strings.낭냆()) == execution.Side) ? PositionImpactType.Open : PositionImpactType.Close;
             }
@@ -485,9 +485,9 @@ namespace 낗
         private bool TryGetLeverageBracket(string symbolName, out BinanceLeverageBracket bracket)
         {
             bracket = null;
-            if(!this.낒넆냗.Cache.LeverageInfo.TryGetValue(symbolName, out var bbo)) { return false; }
-            if(!this.낒넆냗.Cache.PremiumIndices.TryGetValue(symbolName, out var bbpu)) { return false; }
-            var pos = (double)this.낒넆냗.Cache.OpenedPositions.Where(p => p.Symbol == symbolName).Sum(p => this.낿(p, bbpu.MarkPrice));
+            if(!this.vendorContext.Cache.LeverageInfo.TryGetValue(symbolName, out var bbo)) { return false; }
+            if(!this.vendorContext.Cache.PremiumIndices.TryGetValue(symbolName, out var bbpu)) { return false; }
+            var pos = (double)this.vendorContext.Cache.OpenedPositions.Where(p => p.Symbol == symbolName).Sum(p => this.낿(p, bbpu.MarkPrice));
             bracket = bbo.Brackets.FirstOrDefault(b => b.PositionValueFrom <= pos && b.PositionValueTo > pos);
             return bracket != null;
         }

@@ -61,7 +61,7 @@ internal class CoinFuturesOrderFactory(VendorContext context) : BinanceOrderFact
     private protected override decimal 낿(BinancePosition position, decimal price)
     {
         // An unknown symbol or missing amount yields zero rather than failing.
-        if (!낒넆냗.Cache.Symbols.TryGetValue(position.Symbol, out BinanceSymbol? symbol) || !position.Amount.HasValue)
+        if (!vendorContext.Cache.Symbols.TryGetValue(position.Symbol, out BinanceSymbol? symbol) || !position.Amount.HasValue)
         {
             return decimal.Zero;
         }

@@ -22,13 +22,13 @@ namespace 낗
         public void 낿(BinanceVendor.Business.BinanceMaxBorrowableProvider provider) {
             // AsyncBehavior is off, so the calculator's values are ready as soon as Populate
             // returns; order building reads them right afterwards.
-            maxBorrowableCalculator = new 낙.MarginBalanceCalculator(낒넆냗.Cache, provider) {
+            maxBorrowableCalculator = new 낙.MarginBalanceCalculator(vendorContext.Cache, provider) {
                 AsyncBehavior = false,
             };
         }
         public override MessageSymbol 낭(BinanceSymbol symbol) {
             var message = base.낭(symbol);
-            BinanceIsolatedMarginAccountInformation account = 낒넆냗.Cache.IsolatedMarginAccountInformation;
+            BinanceIsolatedMarginAccountInformation account = vendorContext.Cache.IsolatedMarginAccountInformation;
             // Only a symbol present in the isolated margin account gets extra info; a missing
             // account, asset list or match returns the base message unchanged.
             BinanceIsolatedMarginAssetInfo assetInfo = account?.Assets?.FirstOrDefault(info => info.Symbol == symbol.Name);
@@ -166,7 +166,7 @@ namespace 낗
             query.IsIsolated = 낙.OrderAdditionalParameters.냯(parameters.AdditionalParameters) == a.co.낒냨();
             // Auto-borrow upgrade: when the chosen side effect matches this value and the order
             // needs more than is available, the side effect is switched to the borrowing one.
-            if (낒넆냗.Settings.UseAutoBorrowing && query.SideEffectType == a.co.낒넊() && maxBorrowableCalculator != null) {
+            if (vendorContext.Settings.UseAutoBorrowing && query.SideEffectType == a.co.낒넊() && maxBorrowableCalculator != null) {
                 maxBorrowableCalculator.Populate(parameters.AdditionalParameters.ToArray(), parameters);
                 double available = maxBorrowableCalculator.AvailableBalance;
                 // A buy spends the quote amount (Total), a sell spends the base amount (Quantity),
@@ -183,14 +183,14 @@ namespace 낗
             var query = base.낿(parameters);
             // The isolated flag comes from the cached order; an order missing from the cache
             // leaves the base value.
-            if (낒넆냗.Cache.Orders.TryGetValue(parameters.OrderId, out BinanceOrder order)) {
+            if (vendorContext.Cache.Orders.TryGetValue(parameters.OrderId, out BinanceOrder order)) {
                 query.IsIsolated = order.IsIsolated;
             }
             return query;
         }
         public override BinanceCancelOrderQueryParams 낿(ModifyOrderRequestParameters parameters) {
             var query = base.낿(parameters);
-            if (낒넆냗.Cache.Orders.TryGetValue(parameters.OrderId, out BinanceOrder order)) {
+            if (vendorContext.Cache.Orders.TryGetValue(parameters.OrderId, out BinanceOrder order)) {
                 query.IsIsolated = order.IsIsolated;
             }
             return query;
