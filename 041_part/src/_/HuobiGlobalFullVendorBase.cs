@@ -1586,7 +1586,7 @@ namespace 낣
 
         internal override IBalanceCalculator 낿(Symbol symbol, Account account)
         {
-            return new 낣냀(this, this);
+            return new ContractBalanceCalculator(this, this);
         }
 
         /// <summary>

@@ -8,7 +8,7 @@ using System.Threading;
 
 namespace 낣
 {
-    class 낣낚 : 낰.낰넋
+    class 낣낚 : 낰.FuturesVendor
     {
         private readonly 낣낺 marketClient;
 
@@ -86,7 +86,7 @@ namespace 낣
     /// Market and account client for the perpetual swap endpoints; every request is a POST stamped
     /// with the current UTC time from the platform clock.
     /// </summary>
-    internal class 낣낺 : 낰.낰냳
+    internal class 낣낺 : 낰.FuturesRestClient
     {
         public 낣낺(낣냜 client) : base(client)
         {

@@ -13,7 +13,7 @@ using S = a.az;
 
 namespace 낣;
 
-class 낣냸(낣냜 context) : 낰.낰냍(context)
+class 낣냸(낣냜 context) : 낰.SwapRestClient(context)
 {
     #region Methods
 

@@ -7,7 +7,7 @@ using S = a.az;
 
 namespace 낣;
 
-class 낣낸(낣냸 client) : 낰.낰냉(client)
+class 낣낸(낣냸 client) : 낰.SwapVendor(client)
 {
     #region Fields
 

@@ -14,7 +14,7 @@ namespace 낣;
 
 internal abstract class 낣낔<T> : 낣냋 where T : 낣낙
 {
-    private readonly 낣냆<T> client;
+    private readonly HuobiAccountConnectionBase<T> client;
     protected readonly IDictionary<string, T> 냻너;
     protected readonly IDictionary<string, T> 냻난;
     private readonly Timer timer;
@@ -59,7 +59,7 @@ internal abstract class 낣낔<T> : 낣냋 where T : 낣낙
 
     internal TimeSpan RoundTripTime => client.RestRoundTripTime;
 
-    public 낣낔(낣냆<T> client)
+    public 낣낔(HuobiAccountConnectionBase<T> client)
     {
         this.client = client;
         this.client.낿(new 낰낥<T>(HandleUpdate));

@@ -4,7 +4,7 @@ using System.Threading;
 using TradingPlatform.BusinessLayer;
 using 낣;
 
-class MarketRestClient : 낣냆<낣냿>
+class MarketRestClient : HuobiAccountConnectionBase<낣냿>
 {
 	protected readonly 낣냕 restVendor;
 	/// <summary>
@@ -66,7 +66,7 @@ class MarketRestClient : 낣냆<낣냿>
 		return streamMetaData != null;
 	}
 
-	protected override void 낿(낰넆<낣냿> instrument, StreamConnectionManager.Models.StreamMetadata streamMetaData, object message)
+	protected override void 낿(SymbolFeedRegistry<낣냿> instrument, StreamConnectionManager.Models.StreamMetadata streamMetaData, object message)
 	{
 		if (message is HuobiOrderBook diff)
 		{

@@ -9,7 +9,7 @@ using TradingPlatform.BusinessLayer;
 /// This calculator works out order totals and quantities in contract units, and buying power as the
 /// available balance times the contract's leverage.
 /// </summary>
-internal class 낣냀 : HuobiSpotBalanceCalculator
+internal class ContractBalanceCalculator : HuobiSpotBalanceCalculator
 {
     protected readonly 낰냨 냝냪;
     protected readonly 낣납 냝냟;
@@ -29,7 +29,7 @@ internal class 낣냀 : HuobiSpotBalanceCalculator
         }
     }
 
-    public 낣냀(낰냨 symbols, 낣납 balances)
+    public ContractBalanceCalculator(낰냨 symbols, 낣납 balances)
     {
         냝냪 = symbols;
         냝냟 = balances;

@@ -6,11 +6,11 @@ namespace 낰;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
-internal class 낰냉 : 낣냄<낣냗, 낣넏, 낰냙, 낰넀, 낰넉>
+internal class SwapVendor : 낣냄<낣냗, 낣넏, 낰냙, 낰넀, 낰넉>
 {
-    private readonly 낰냍 restClient;
+    private readonly SwapRestClient restClient;
 
-    public 낰냉(낰냍 client)
+    public SwapVendor(SwapRestClient client)
         : base(client)
     {
         restClient = client;

@@ -7,9 +7,9 @@ namespace 낰;
 /// This REST client serves the swap contract family. Its contract code goes into the path where the
 /// futures client uses Symbol.
 /// </summary>
-internal class 낰냍 : 낰내<낣냗, 낣넏, 낰냙, 낰넀, 낰넉>
+internal class SwapRestClient : 낰내<낣냗, 낣넏, 낰냙, 낰넀, 낰넉>
 {
-    public 낰냍(낣냜 settings)
+    public SwapRestClient(낣냜 settings)
         : base(settings)
     {
     }

@@ -9,12 +9,12 @@ using TradingPlatform.BusinessLayer.Integration;
 /// <summary>
 /// This vendor handles dated futures. It declares only the Futures symbol type.
 /// </summary>
-internal class 낰넋 : 낣냄<낣냃, 낰넂, 낰냙, 낰넀, 낰넉>
+internal class FuturesVendor : 낣냄<낣냃, 낰넂, 낰냙, 낰넀, 낰넉>
 {
     private const String UsdCurrency = "USD";
-    private readonly 낰냳 restClient;
+    private readonly FuturesRestClient restClient;
 
-    public 낰넋(낰냳 client)
+    public FuturesVendor(FuturesRestClient client)
         : base(client)
     {
         restClient = client;

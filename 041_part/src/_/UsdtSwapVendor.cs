@@ -13,10 +13,10 @@ namespace 낣
     /// Vendor for the USDT perpetual swap market; every place, close and cancel call picks the
     /// cross or isolated client method from the order's margin mode.
     /// </summary>
-    internal class 낣남 : 낰.낰낖<낣냒, 낣냪, 낣냟, 낣냖, 낣냴, 낣날>
+    internal class UsdtSwapVendor : 낰.낰낖<낣냒, 낣냪, 낣냟, 낣냖, 낣냴, 낣날>
     {
         private readonly 낣날 client;
-        public 낣남(낣날 api) : base(api)
+        public UsdtSwapVendor(낣날 api) : base(api)
         {
             client = api;
         }
@@ -255,7 +255,7 @@ namespace 낣
             }
             return _;
         }
-        internal override IBalanceCalculator 낿(Symbol symbol, Account account) => new 낣냻(this, this);
+        internal override IBalanceCalculator 낿(Symbol symbol, Account account) => new UsdtSwapOrderCalculator(this, this);
         protected override void 낿(낣냒 symbol, MessageSymbol message)
         {
             // Two editable items are added, isolated leverage and cross leverage. Each selector

@@ -7,7 +7,7 @@ namespace 낣;
 /// Order calculator for USDT perpetual contracts that picks balance and leverage by the selected
 /// margin mode.
 /// </summary>
-internal class 낣냻 : 낣냀
+internal class UsdtSwapOrderCalculator : ContractBalanceCalculator
 {
 	private 낣낫 _perpetualSymbol;
 
@@ -45,7 +45,7 @@ internal class 낣냻 : 낣냀
 		}
 	}
 
-	public 낣냻(낰.낰냨 bpxObj, 낣납 dataProvider)
+	public UsdtSwapOrderCalculator(낰.낰냨 bpxObj, 낣납 dataProvider)
 		: base(bpxObj, dataProvider)
 	{
 	}

@@ -17,7 +17,7 @@ namespace 낣 {
     /// Base connection for one exchange account. It keeps subscriptions per symbol and per stream
     /// name so that incoming stream messages can be routed back to their symbol.
     /// </summary>
-    internal abstract class 낣냆<T0>: 낰.낰냫 where T0 : 낣낙 {
+    internal abstract class HuobiAccountConnectionBase<T0>: 낰.낰냫 where T0 : 낣낙 {
 
         // Huobi heartbeat events - https://huobiapi.github.io/docs/spot/v1/en/#subscribe-market-data
         protected const string PingMessage = "ping";
@@ -38,8 +38,8 @@ namespace 낣 {
         #region wss client members
 
         protected readonly IDictionary<long, 낣난> _entriesById;
-        protected readonly IDictionary<string, 낰.낰넆<T0>> _subscriptionsByStream;
-        protected readonly IDictionary<T0, 낰.낰넆<T0>> _subscriptionsBySymbol;
+        protected readonly IDictionary<string, 낰.SymbolFeedRegistry<T0>> _subscriptionsByStream;
+        protected readonly IDictionary<T0, 낰.SymbolFeedRegistry<T0>> _subscriptionsBySymbol;
 
         protected 낰.HuobiStreamListener? _marketDataListener;
         protected IStreamConnectionManager? _marketDataManager;
@@ -85,10 +85,10 @@ namespace 낣 {
 
         #endregion
 
-        public 낣냆(낰.낰냿 t)
+        public HuobiAccountConnectionBase(낰.낰냿 t)
         {
-            _subscriptionsByStream = new Dictionary<string, 낰.낰넆<T0>>();
-            _subscriptionsBySymbol = new Dictionary<T0, 낰.낰넆<T0>>();
+            _subscriptionsByStream = new Dictionary<string, 낰.SymbolFeedRegistry<T0>>();
+            _subscriptionsBySymbol = new Dictionary<T0, 낰.SymbolFeedRegistry<T0>>();
             _entriesById = new Dictionary<long, 낣난>();
 
             _settings = t;
@@ -356,7 +356,7 @@ namespace 낣 {
             // An entry for the symbol is created on first use, even for an unsubscribe request.
             // That entry is removed again only when its count reaches zero inside the unsubscribe
             // path.
-            if (!_subscriptionsBySymbol.TryGetValue(t, out var fer)) _subscriptionsBySymbol[t] = fer = new 낰.낰넆<T0>(t);
+            if (!_subscriptionsBySymbol.TryGetValue(t, out var fer)) _subscriptionsBySymbol[t] = fer = new 낰.SymbolFeedRegistry<T0>(t);
 
             var nowDraftUnsubscribeOnlyDetail = false;
 
@@ -484,7 +484,7 @@ namespace 낣 {
             ProcessMarketDataMessage(fer, t, @as);
         }
 
-        protected virtual void ProcessMarketDataMessage(낰.낰넆<T0> t, StreamMetadata @as, object bo)
+        protected virtual void ProcessMarketDataMessage(낰.SymbolFeedRegistry<T0> t, StreamMetadata @as, object bo)
         {
             switch (bo)
             {

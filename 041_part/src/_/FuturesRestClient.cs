@@ -3,9 +3,9 @@ using 낰;
 
 namespace 낰;
 
-internal class 낰냳 : 낰내<낣냃, 낰넂, 낰냙, 낰넀, 낰넉>
+internal class FuturesRestClient : 낰내<낣냃, 낰넂, 낰냙, 낰넀, 낰넉>
 {
-    public 낰냳(낣냜 settings)
+    public FuturesRestClient(낣냜 settings)
         : base(settings)
     {
     }

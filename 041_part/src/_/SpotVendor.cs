@@ -8,7 +8,7 @@ using HuobiGlobalFullVendor.API;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
-internal class 낰냦 : 낣낔<낣냿>
+internal class SpotVendor : 낣낔<낣냿>
 {
     private readonly 낰냔 restClient;
 
@@ -19,7 +19,7 @@ internal class 낰냦 : 낣낔<낣냿>
     protected override IDictionary<Period, HuobiGlobalPeriod> AllowedPeriods =>
         new Dictionary<Period, HuobiGlobalPeriod>(base.AllowedPeriods) { [Period.YEAR1] = HuobiGlobalPeriod.Year1 };
 
-    public 낰냦(낰냔 client)
+    public SpotVendor(낰냔 client)
         : base(client)
     {
         restClient = client;

@@ -13,7 +13,7 @@ namespace 낰;
 /// Base adapter that turns stream names into JSON subscribe requests and parses text or
 /// gzip-compressed JSON replies.
 /// </summary>
-internal abstract class 낰낛 : IStreamConnectionAdapter
+internal abstract class HuobiStreamAdapterBase : IStreamConnectionAdapter
 {
     protected const string 낻냪 = "ping";
     protected const string 낻냟 = "pong";
@@ -40,7 +40,7 @@ internal abstract class 낰낛 : IStreamConnectionAdapter
         }
     }
 
-    public 낰낛()
+    public HuobiStreamAdapterBase()
     {
         _serializerSettings = new JsonSerializerSettings
         {

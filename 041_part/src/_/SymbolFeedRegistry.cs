@@ -6,7 +6,7 @@ namespace 낰;
 /// Per-symbol feed bookkeeping: three maps must stay in step, with feed to key, key to feed and key
 /// to metadata.
 /// </summary>
-internal class 낰넆<TSymbol> where TSymbol : 낣.낣낙
+internal class SymbolFeedRegistry<TSymbol> where TSymbol : 낣.낣낙
     {
         private TSymbol _symbol;
         private 낰냲 _lastTrade;
@@ -68,7 +68,7 @@ internal class 낰넆<TSymbol> where TSymbol : 낣.낣낙
             }
         }
 
-        public 낰넆(TSymbol symbol)
+        public SymbolFeedRegistry(TSymbol symbol)
         {
             Symbol = symbol;
             _keysByFeed = new Dictionary<낰냅, string>();
