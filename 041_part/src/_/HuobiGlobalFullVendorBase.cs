@@ -12,7 +12,7 @@ namespace 낣
 
     using API = HuobiGlobalFullVendor.API;
 
-    internal abstract class HuobiGlobalFullVendorBase<TSymbol, TMargin, TPosition, TOrder, TTriggerOrder> : 낣낔<TSymbol>, 낣납
+    internal abstract class HuobiGlobalFullVendorBase<TSymbol, TMargin, TPosition, TOrder, TTriggerOrder> : MarketVendorBase<TSymbol>, 낣납
         where TSymbol       : 낣냝
         where TMargin       : 낰.낰넂
         where TPosition     : 낰.낰냙
@@ -1553,7 +1553,7 @@ namespace 낣
                 var message = MessageDealTicket.CreateInfoDealTicket(header, value);
                 PushMessage(message);
 
-                var symbolMessage = ((낣낔<TSymbol>)this).낿(symbol);
+                var symbolMessage = ((MarketVendorBase<TSymbol>)this).낿(symbol);
                 this.PushMessage(symbolMessage);
             }
         }

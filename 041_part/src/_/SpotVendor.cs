@@ -8,7 +8,7 @@ using HuobiGlobalFullVendor.API;
 using TradingPlatform.BusinessLayer;
 using TradingPlatform.BusinessLayer.Integration;
 
-internal class SpotVendor : 낣낔<낣냿>
+internal class SpotVendor : MarketVendorBase<낣냿>
 {
     private readonly 낰냔 restClient;
 

@@ -13,10 +13,10 @@ namespace 낣
     /// Vendor for the USDT perpetual swap market; every place, close and cancel call picks the
     /// cross or isolated client method from the order's margin mode.
     /// </summary>
-    internal class UsdtSwapVendor : 낰.낰낖<낣냒, 낣냪, 낣냟, 낣냖, 낣냴, 낣날>
+    internal class UsdtSwapVendor : 낰.낰낖<낣냒, 낣냪, 낣냟, 낣냖, 낣냴, UsdtSwapRestClient>
     {
-        private readonly 낣날 client;
-        public UsdtSwapVendor(낣날 api) : base(api)
+        private readonly UsdtSwapRestClient client;
+        public UsdtSwapVendor(UsdtSwapRestClient api) : base(api)
         {
             client = api;
         }

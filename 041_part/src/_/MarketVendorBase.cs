@@ -12,7 +12,7 @@ using HuobiGlobalFullVendor.API;
 
 namespace 낣;
 
-internal abstract class 낣낔<T> : 낣냋 where T : 낣낙
+internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
 {
     private readonly HuobiAccountConnectionBase<T> client;
     protected readonly IDictionary<string, T> 냻너;
@@ -59,7 +59,7 @@ internal abstract class 낣낔<T> : 낣냋 where T : 낣낙
 
     internal TimeSpan RoundTripTime => client.RestRoundTripTime;
 
-    public 낣낔(HuobiAccountConnectionBase<T> client)
+    public MarketVendorBase(HuobiAccountConnectionBase<T> client)
     {
         this.client = client;
         this.client.낿(new 낰낥<T>(HandleUpdate));

@@ -13,11 +13,11 @@ using TradingPlatform.BusinessLayer.Core.Instance;
 
 namespace 낣
 {
-    internal class 낣날 : 낰.낰냾
+    internal class UsdtSwapRestClient : 낰.낰냾
     {
         #region -- Public constructors --
 
-        public 낣날(낣냜 settings) : base(settings) { }
+        public UsdtSwapRestClient(낣냜 settings) : base(settings) { }
 
         #endregion
 
