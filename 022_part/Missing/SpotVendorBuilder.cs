@@ -83,7 +83,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
             BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
             ApiKey = this.DefaultApiKey,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-            SerializerSettings = 낙.낙넊.SerializerSettings,
+            SerializerSettings = 낙.VendorConstants.SerializerSettings,
         },
         this.marketDataApiLimiter,
         this.debugLogger);
@@ -99,7 +99,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
             ApiKey = this.connectionInfo.ApiKey,
             SecretKey = this.connectionInfo.SecretKey,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-            SerializerSettings = 낙.낙넊.SerializerSettings,
+            SerializerSettings = 낙.VendorConstants.SerializerSettings,
         },
         this.tradingApiLimiter,
         this.debugLogger);
@@ -166,7 +166,7 @@ internal class SpotVendorBuilder : VendorBuilderBase
     {
         base.InitStreamAdapterFactories();
         this.tradingAdapterFactory = new StreamConnectionManager.Business.StreamAdapterFactory(endpoint =>
-            new BinanceAPI.Business.BinanceAccountStreamConnectionAdapter(endpoint, this.connectionInfo.SecretKey, this.debugLogger, 낙.낙넊.SerializerSettings));
+            new BinanceAPI.Business.BinanceAccountStreamConnectionAdapter(endpoint, this.connectionInfo.SecretKey, this.debugLogger, 낙.VendorConstants.SerializerSettings));
 
         return this;
     }

@@ -78,7 +78,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
         {
             BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-            SerializerSettings = 낙.낙넊.SerializerSettings,
+            SerializerSettings = 낙.VendorConstants.SerializerSettings,
         },
         this.marketDataApiLimiter,
         this.debugLogger);
@@ -94,7 +94,7 @@ internal class UsdtFuturesVendorBuilder : VendorBuilderBase
             ApiKey = this.connectionInfo.ApiKey,
             SecretKey = this.connectionInfo.SecretKey,
             UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-            SerializerSettings = 낙.낙넊.SerializerSettings,
+            SerializerSettings = 낙.VendorConstants.SerializerSettings,
         },
         this.tradingApiLimiter,
         this.debugLogger);

@@ -16,7 +16,7 @@ internal static class BinanceResponseExtensions
 		{
 			// A known exchange message is swapped in place for the mapped text; unknown messages
 			// stay unchanged.
-			if (!string.IsNullOrEmpty(error.Message) && 낙넊.ErrorsMap.TryGetValue(error.Message, out var value))
+			if (!string.IsNullOrEmpty(error.Message) && VendorConstants.ErrorsMap.TryGetValue(error.Message, out var value))
 			{
 				error.Message = value;
 			}

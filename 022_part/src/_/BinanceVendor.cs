@@ -94,7 +94,7 @@ namespace 낙
         private readonly string[] symbolIds;
         private readonly bool forceReload;
         private readonly IProgress<float> progress;
-        private readonly 낙냍 callback;
+        private readonly HistoryPartLoadedHandler callback;
         /// <summary>
         /// Loaders are expected to observe this token; it defaults to a token that never cancels
         /// when not set.
@@ -108,7 +108,7 @@ namespace 낙
         public string[] SymbolIds { get => symbolIds; init => symbolIds = value; }
         public bool ForceReload { get => forceReload; init => forceReload = value; }
         public IProgress<float> Progress { get => progress; init => progress = value; }
-        public 낙냍 Callback { get => callback; init => callback = value; }
+        public HistoryPartLoadedHandler Callback { get => callback; init => callback = value; }
         public CancellationToken CancellationToken { get => cancellationToken; init => cancellationToken = value; }
 
         #endregion

@@ -128,7 +128,7 @@ namespace 낗
                 BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
                 ApiKey = a.co.냎남(),
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-                SerializerSettings = 낙.낙넊.SerializerSettings,
+                SerializerSettings = 낙.VendorConstants.SerializerSettings,
             },
             this.marketDataApiLimiter,
             this.debugLogger);
@@ -144,7 +144,7 @@ namespace 낗
                 ApiKey = this.connectionInfo.ApiKey,
                 SecretKey = this.connectionInfo.SecretKey,
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-                SerializerSettings = 낙.낙넊.SerializerSettings,
+                SerializerSettings = 낙.VendorConstants.SerializerSettings,
             };
 
             // Both clients are cast to the shared interface so the ternary has one result type.

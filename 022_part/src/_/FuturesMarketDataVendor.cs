@@ -699,7 +699,7 @@ namespace 낗
             // When the range ends within one funding period of now, the next funding rate from the
             // premium index cache is appended, so the newest bars get a value before it appears in
             // history.
-            if (Core.Instance.TimeUtils.DateTimeUtcNow - historyTo < 낙.낙넊.낷.FundingPeriod && this.Context.Cache.FundingRate.TryGetValue(symbolId, out var lastFundingRate))
+            if (Core.Instance.TimeUtils.DateTimeUtcNow - historyTo < 낙.VendorConstants.Perpetual.FundingPeriod && this.Context.Cache.FundingRate.TryGetValue(symbolId, out var lastFundingRate))
             {
                 fundingRates.Add(lastFundingRate);
             }

@@ -76,7 +76,7 @@ namespace 낗
                 BaseRestEndpoint = this.connectionInfo.BaseMarketDataRestEndpoint,
                 ApiKey = DefaultApiKey,
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-                SerializerSettings = 낙.낙넊.SerializerSettings,
+                SerializerSettings = 낙.VendorConstants.SerializerSettings,
             },
             this.marketDataApiLimiter,
             this.debugLogger);
@@ -92,7 +92,7 @@ namespace 낗
                 ApiKey = this.connectionInfo.ApiKey,
                 SecretKey = this.connectionInfo.SecretKey,
                 UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow,
-                SerializerSettings = 낙.낙넊.SerializerSettings,
+                SerializerSettings = 낙.VendorConstants.SerializerSettings,
             };
 
             this.tradingApiClient = this.connectionInfo.IsPortfolioMargin
@@ -235,12 +235,12 @@ namespace 낗
 
         private IStreamConnectionAdapter CreateStreamAdapter(string endpoint) 
         {
-            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.낙넊.SerializerSettings);
+            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.VendorConstants.SerializerSettings);
         }
 
         private IStreamConnectionAdapter CreateMarginAccountStreamAdapter(string endpoint)
         {
-            return new BinanceMarginAccountStreamConnectionAdapter(endpoint, this.connectionInfo.SecretKey, this.debugLogger, 낙.낙넊.SerializerSettings);
+            return new BinanceMarginAccountStreamConnectionAdapter(endpoint, this.connectionInfo.SecretKey, this.debugLogger, 낙.VendorConstants.SerializerSettings);
         }
     }
 }

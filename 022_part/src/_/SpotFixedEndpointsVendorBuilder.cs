@@ -67,12 +67,12 @@ namespace 낗
 
         private IStreamConnectionAdapter CreateMarketDataStreamAdapter(string endpoint)
         {
-            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.낙넊.SerializerSettings);
+            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.VendorConstants.SerializerSettings);
         }
 
         private IStreamConnectionAdapter CreateTradingStreamAdapter(string endpoint)
         {
-            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.낙넊.SerializerSettings);
+            return new BinanceStreamConnectionAdapter(endpoint, this.debugLogger, 낙.VendorConstants.SerializerSettings);
         }
     }
 }

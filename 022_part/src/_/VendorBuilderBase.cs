@@ -326,12 +326,12 @@ namespace 낗
 
         private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateMarketDataAdapter(string endpoint)
         {
-            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, debugLogger, 낙.낙넊.SerializerSettings);
+            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, debugLogger, 낙.VendorConstants.SerializerSettings);
         }
 
         private StreamConnectionManager.Abstractions.IStreamConnectionAdapter CreateTradingAdapter(string endpoint)
         {
-            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, debugLogger, 낙.낙넊.SerializerSettings);
+            return new BinanceAPI.Business.BinanceStreamConnectionAdapter(endpoint, debugLogger, 낙.VendorConstants.SerializerSettings);
         }
 
         /// <summary>

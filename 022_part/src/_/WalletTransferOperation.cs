@@ -68,7 +68,7 @@ namespace 낙
 				{
 					ApiKey = vendor.ConnectionSettings.ApiKey,
 					SecretKey = vendor.ConnectionSettings.SecretKey,
-					SerializerSettings = 낙넊.SerializerSettings,
+					SerializerSettings = VendorConstants.SerializerSettings,
 					UtcDateTimeFunc = () => Core.Instance.TimeUtils.DateTimeUtcNow
 				};
 			}

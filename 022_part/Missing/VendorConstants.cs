@@ -4,7 +4,7 @@ using BinanceAPI.Converters;
 using Newtonsoft.Json;
 
 /// <summary>The reading settings the vendor hands its clients and stream adapters: 077's converters.</summary>
-internal static class 낙넊
+internal static class VendorConstants
 {
     /// <summary>The aggregated-trade converter stands before the trade one (it reads a subclass).</summary>
     public static JsonSerializerSettings SerializerSettings { get; } = new()
@@ -33,7 +33,7 @@ internal static class 낙넊
     public static IReadOnlyDictionary<string, string> ErrorsMap { get; } = new Dictionary<string, string>();
 
     /// <summary>Futures: the exchange's timing of perpetual contracts.</summary>
-    public static class 낷
+    public static class Perpetual
     {
         /// <summary>Funding is settled every 8 hours.</summary>
         public static TimeSpan FundingPeriod { get; } = TimeSpan.FromHours(8);

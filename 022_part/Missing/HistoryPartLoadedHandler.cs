@@ -3,4 +3,4 @@ namespace 낙;
 using BinanceAPI.Models.Trading;
 
 /// <summary>Takes one part of a history load (a symbol's items, null when it failed); isLast marks the final part.</summary>
-internal delegate void 낙냍(IList<IBinanceUniqueObject> items, bool isLast);
+internal delegate void HistoryPartLoadedHandler(IList<IBinanceUniqueObject> items, bool isLast);
