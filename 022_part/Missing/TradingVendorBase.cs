@@ -10,13 +10,13 @@ using TradingPlatform.BusinessLayer.Integration;
 /// <summary>
 /// Base of the trading sub-vendors (BinanceTradingVendorBase and its spot form SpotTradingVendor): it holds the connection's context and
 /// message factory, offers the order types, and joins the account's stream manager, whose config the subclass takes
-/// from its account stream processor (낒냰냬) before it connects. The subclass subscribes and unsubscribes the account's
-/// streams through 낿/낒 and gets their messages in OnMessage.
+/// from its account stream processor (accountStreamConfig) before it connects. The subclass subscribes and unsubscribes the account's
+/// streams through Subscribe/Unsubscribe and gets their messages in OnMessage.
 /// </summary>
 internal abstract class TradingVendorBase : BinanceVendorBase, ITradingVendor, IStreamListener
 {
     /// <summary>The config of the account's stream manager (the account stream processor's); the ctor's when not set.</summary>
-    private protected StreamConnectionManagerConfig? 낒냰냬;
+    private protected StreamConnectionManagerConfig? accountStreamConfig;
 
     protected TradingVendorBase(StreamConnectionManagerConfig config)
         : base(config)
@@ -26,7 +26,7 @@ internal abstract class TradingVendorBase : BinanceVendorBase, ITradingVendor, I
     /// <summary>The part's stream base joins the account's stream manager (the account stream processor's config where set).</summary>
     public override ConnectionResult Connect(ConnectRequestParameters parameters)
     {
-        this.config = this.낒냰냬 ?? this.config;
+        this.config = this.accountStreamConfig ?? this.config;
 
         return base.Connect(parameters);
     }
@@ -41,14 +41,6 @@ internal abstract class TradingVendorBase : BinanceVendorBase, ITradingVendor, I
         new LimitOrderType(TimeInForce.GTC, TimeInForce.IOC, TimeInForce.FOK),
         new MarketOrderType(TimeInForce.IOC),
     };
-
-    /// <summary>Subscribes the account's streams; the callback runs once the server confirmed them.</summary>
-    private protected void 낿(StreamMetadata[] streams, Action callback) => this.Subscribe(streams, callback);
-
-    private protected void 낒(StreamMetadata[] streams, Action callback) => this.Unsubscribe(streams, callback);
-
-    /// <summary>The account stream failed its check: the sub-vendor counts as disconnected, so the connection's ping says so.</summary>
-    private protected void 냶() => this.MarkDisconnected();
 
     /// <summary>
     /// Futures: connects the trading side anew (after its account stream's key expired): disconnect, then connect

@@ -60,11 +60,11 @@ namespace 낗
 			// class.
 			if ((streamProcessor = (this.AccountStreamProcessor as UserDataStreamBase)) != null)
 			{
-				streamProcessor.SubscribeStreamsAction = new Action<StreamMetadata[], Action>(this.낿);
-				streamProcessor.UnsubscribeStreamsAction = new Action<StreamMetadata[], Action>(this.낒);
+				streamProcessor.SubscribeStreamsAction = new Action<StreamMetadata[], Action>(this.Subscribe);
+				streamProcessor.UnsubscribeStreamsAction = new Action<StreamMetadata[], Action>(this.Unsubscribe);
 			}
 			connectingProgress.Report(a.co.낭낮());
-			낒냰냬 = this.AccountStreamProcessor.CreateConfig(cancellationToken);
+			accountStreamConfig = this.AccountStreamProcessor.CreateConfig(cancellationToken);
 			if (cancellationToken.IsCancellationRequested)
 			{
 				return ConnectionResult.CreateCancelled(a.co.낰());
@@ -1180,7 +1180,7 @@ namespace 낗
 			this.AccountStreamProcessor.Connect(token, out binanceError);
 			if (binanceError != null)
 			{
-				this.냶();
+				this.MarkDisconnected();
 			}
 		}
 

@@ -167,7 +167,7 @@ namespace BinanceVendor.Vendors
 
                 progress?.Report(CodeLang.cConnectionToStream);
 
-                낿(streamMetadatas.ToArray(), () => streamConnectedLocker.Set());
+                Subscribe(streamMetadatas.ToArray(), () => streamConnectedLocker.Set());
 
                 // Blocks until the stream connect callback fires or the token is cancelled. If
                 // cancelled, Wait throws OperationCanceledException instead of returning.
@@ -970,7 +970,7 @@ namespace BinanceVendor.Vendors
 
             if (listenToken != null)
             {
-                this.낿(new[]
+                this.Subscribe(new[]
                 {
                     new StreamMetadata
                     {
