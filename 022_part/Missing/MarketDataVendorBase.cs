@@ -106,14 +106,14 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
     public override IList<MessageRule> GetRules(CancellationToken token) => new List<MessageRule>();
 
     /// <summary>Subscribes the symbol's streams of the given kinds ("symbol@kind", the symbol in lower case).</summary>
-    private protected void 낿(string symbolId, string[] streams)
+    private protected void SubscribeSymbolStreams(string symbolId, string[] streams)
         => this.Subscribe(this.ToStreams(symbolId, streams), null);
 
-    private protected void 낒(string symbolId, string[] streams)
+    private protected void UnsubscribeSymbolStreams(string symbolId, string[] streams)
         => this.Unsubscribe(this.ToStreams(symbolId, streams), null);
 
     /// <summary>Starts keeping the symbol's order book (level2): the snapshot with the first diff, its messages pushed.</summary>
-    private protected void 납(string symbolId)
+    private protected void StartOrderBook(string symbolId)
     {
         var processor = this.OrderBookProcessorFactory?.Invoke();
         if (processor == null)
@@ -125,7 +125,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
         this.orderBooks[symbolId] = processor;
     }
 
-    private protected void 낷(string symbolId)
+    private protected void StopOrderBook(string symbolId)
     {
         if (this.orderBooks.TryRemove(symbolId, out var processor))
             processor.Dispose();
@@ -139,7 +139,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
         switch (message)
         {
             case BinanceTicker ticker:
-                this.낿(ticker);
+                this.OnTicker(ticker);
                 break;
             case BinanceTrade trade:
                 this.Context.Cache.LastTrade[trade.Symbol] = trade;
@@ -159,7 +159,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
     }
 
     /// <summary>A ticker update: kept as the symbol's last ticker and pushed as its day bar.</summary>
-    private protected virtual void 낿(BinanceTicker ticker)
+    private protected virtual void OnTicker(BinanceTicker ticker)
     {
         this.Context.Cache.Tickers[ticker.Symbol] = ticker;
         this.PushMessage(this.Factory.낿(ticker, false));
@@ -188,7 +188,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
         if (interval == null)
             return items;
 
-        this.낿(items, requestParameters.FromTime, requestParameters.ToTime, requestParameters, interval, requestParameters.CancellationToken);
+        this.LoadBars(items, requestParameters.FromTime, requestParameters.ToTime, requestParameters, interval, requestParameters.CancellationToken);
         return items;
     }
 
@@ -196,7 +196,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
     /// Loads the candles of the range page by page (each page starts after the last bar received) and adds them as
     /// bars, oldest first. A failed page ends the load with what was received.
     /// </summary>
-    protected virtual void 낿(List<IHistoryItem> historyItems, DateTime historyFrom, DateTime historyTo, HistoryRequestParameters requestParameters,
+    protected virtual void LoadBars(List<IHistoryItem> historyItems, DateTime historyFrom, DateTime historyTo, HistoryRequestParameters requestParameters,
         string aggregation, CancellationToken cancellationToken)
     {
         var start = historyFrom.ToUnixMilliseconds();

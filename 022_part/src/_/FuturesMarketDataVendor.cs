@@ -199,7 +199,7 @@ namespace 낗
                 case SubscribeQuoteType.Level2:
                 {
                     dataTypes.Add(낙.낭낭낁.낭낅낓);
-                    this.납(parameters.SymbolId);
+                    this.StartOrderBook(parameters.SymbolId);
                     break;
                 }
 
@@ -278,7 +278,7 @@ namespace 낗
 
             if (dataTypes.Any())
             {
-                this.낿(parameters.SymbolId, dataTypes.ToArray());
+                this.SubscribeSymbolStreams(parameters.SymbolId, dataTypes.ToArray());
             }
         }
 
@@ -301,7 +301,7 @@ namespace 낗
                 case SubscribeQuoteType.Level2:
                 {
                     dataTypes.Add(낙.낭낭낁.낭낅낓);
-                    this.낷(parameters.SymbolId);
+                    this.StopOrderBook(parameters.SymbolId);
                     break;
                 }
 
@@ -347,7 +347,7 @@ namespace 낗
 
             if (dataTypes.Any())
             {
-                this.낒(parameters.SymbolId, dataTypes.ToArray());
+                this.UnsubscribeSymbolStreams(parameters.SymbolId, dataTypes.ToArray());
             }
         }
 
@@ -374,12 +374,12 @@ namespace 낗
         }
 
         /// <inheritdoc />
-        protected override void 낿(List<IHistoryItem> historyItems, DateTime historyFrom, DateTime historyTo, HistoryRequestParameters requestParameters,
+        protected override void LoadBars(List<IHistoryItem> historyItems, DateTime historyFrom, DateTime historyTo, HistoryRequestParameters requestParameters,
             string aggregation, CancellationToken cancellationToken)
         {
             // Open interest and funding rates are filled only after the base has loaded the bars,
             // because both mutate the bars in place.
-            base.낿(historyItems, historyFrom, historyTo, requestParameters, aggregation, cancellationToken);
+            base.LoadBars(historyItems, historyFrom, historyTo, requestParameters, aggregation, cancellationToken);
 
             this.FillOpenInterest(historyItems, requestParameters.SymbolId, historyFrom, historyTo, aggregation, cancellationToken);
             this.FillFundingRates(historyItems, requestParameters.SymbolId, historyFrom, historyTo, cancellationToken);

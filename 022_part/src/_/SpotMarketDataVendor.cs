@@ -27,7 +27,7 @@ internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnect
                 streams.Add(a.co.냶낧());
                 // Level2 also needs per-symbol book setup beyond the stream itself; the
                 // unsubscribe path undoes it.
-                납(parameters.SymbolId);
+                StartOrderBook(parameters.SymbolId);
                 break;
 
             case SubscribeQuoteType.AllLast:
@@ -64,7 +64,7 @@ internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnect
 
         if (streams.Any())
         {
-            낿(parameters.SymbolId, [.. streams]);
+            SubscribeSymbolStreams(parameters.SymbolId, [.. streams]);
         }
     }
 
@@ -80,7 +80,7 @@ internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnect
 
             case SubscribeQuoteType.Level2:
                 streams.Add(a.co.냶낧());
-                낷(parameters.SymbolId);
+                StopOrderBook(parameters.SymbolId);
                 break;
 
             case SubscribeQuoteType.AllLast:
@@ -107,13 +107,13 @@ internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnect
 
         if (streams.Any())
         {
-            낒(parameters.SymbolId, [.. streams]);
+            UnsubscribeSymbolStreams(parameters.SymbolId, [.. streams]);
         }
     }
 
-    private protected override void 낿(BinanceAPI.Models.MarketData.BinanceTicker ticker)
+    private protected override void OnTicker(BinanceAPI.Models.MarketData.BinanceTicker ticker)
     {
-        base.낿(ticker);
+        base.OnTicker(ticker);
 
         // In Refresh mode quotes are built from ticker updates instead of a dedicated Level1
         // stream.
