@@ -63,7 +63,7 @@ internal class ContractBalanceCalculator : HuobiSpotBalanceCalculator
         return quantity * fillPrice * contract.ContractSize;
     }
 
-    protected override void 넌()
+    protected override void PopulateAssets()
     {
         // Inverse contracts take margin in the base product, and linear ones in the quoting
         // currency. The balance is read again after the asset changes.
@@ -78,24 +78,24 @@ internal class ContractBalanceCalculator : HuobiSpotBalanceCalculator
             BalanceAsset = RequestParameters.Symbol.QuotingCurrency;
         }
 
-        낭();
+        RefreshBalance();
         base.PopulateTotal();
     }
 
-    protected override double? 냶()
+    protected override double? GetAvailableBalance()
     {
         // Buying power is the balance multiplied by leverage. For example, 100 at 20x gives 2000.
         // The result is null when either the contract or the balance is unknown.
         if (contract != null && AvailableBalance.HasValue)
-            return AvailableBalance * 낰();
+            return AvailableBalance * GetLeverage();
 
         return null;
     }
 
-    protected virtual int? 낰()
+    protected virtual int? GetLeverage()
         => contract.LeverageRate;
 
-    protected override void 낭()
+    protected override void RefreshBalance()
     {
         // If there is no balance entry for the asset, AvailableBalance is set to null, which also
         // turns buying power off.
@@ -108,7 +108,7 @@ internal class ContractBalanceCalculator : HuobiSpotBalanceCalculator
         AvailableBalance = null;
     }
 
-    protected override void 냎()
+    protected override void UpdateQuantityDimension()
     {
     }
 }

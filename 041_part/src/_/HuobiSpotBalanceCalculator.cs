@@ -31,7 +31,7 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 			// twice.
 			if ((object)_currentAccount == (object)value)
 			{
-                낭();
+                RefreshBalance();
 				return;
 			}
 			// Detach from the old account first, so its balance updates stop refreshing this
@@ -45,7 +45,7 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 			{
 				_currentAccount.BalanceUpdated += new EventHandler<CryptoAccountEventArgs>(OnAccountBalanceUpdated);
 			}
-            낭();
+            RefreshBalance();
 		}
 	}
 
@@ -93,9 +93,9 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 		base.PopulateAction(orderSettings, requestParameters);
 		// The account is set before 넌 so that 낭 can look up balances for the assets 넌 picks.
 		CurrentAccount = requestParameters.Account as CryptoAccount;
-        넌();
+        PopulateAssets();
 		_quantityItem = ((orderSettings != null) ? orderSettings.GetItemByName(a.az.낒냶()) : null) as SettingItemDouble;
-        냎();
+        UpdateQuantityDimension();
 		PopulateTotal();
 		UpdateTotalLink();
 		Recalculate();
@@ -138,7 +138,7 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 	protected override string GetTotalLinkText()
 	{
 		double balance;
-		double? available = 냶();
+		double? available = GetAvailableBalance();
 		if (available.HasValue)
 		{
 			balance = available.GetValueOrDefault();
@@ -152,7 +152,7 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 
 	protected override ulong CalculateSliderStep()
 	{
-		double? available = 냶();
+		double? available = GetAvailableBalance();
 		if (available.HasValue)
 		{
 			double balance = available.GetValueOrDefault();
@@ -173,7 +173,7 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 	protected override void OnPercentChanged()
 	{
 		double balance, percent;
-		double? available = 냶();
+		double? available = GetAvailableBalance();
 		if (available.HasValue)
 		{
 			balance = available.GetValueOrDefault();
@@ -204,18 +204,18 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 
 	private void OnAccountBalanceUpdated(object sender, CryptoAccountEventArgs e)
 	{
-        낭();
+        RefreshBalance();
 	}
 
 	protected override void OnSideChanged()
 	{
-        넌();
+        PopulateAssets();
 	}
 
 	protected override void OnLinkAction(object obj)
 	{
 		double balance;
-		double? available = 냶();
+		double? available = GetAvailableBalance();
 		if (available.HasValue)
 		{
 			balance = available.GetValueOrDefault();
@@ -232,7 +232,7 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 		}
 	}
 
-	protected virtual void 낭()
+	protected virtual void RefreshBalance()
 	{
 		// Balances are only read while the account State is 0 and a balance asset is set;
 		// otherwise the current balance is kept.
@@ -255,7 +255,7 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 	/// Buy spends the quoting currency, sell spends the product; total is in the quoting currency
 	/// either way. The balance is then refreshed before the total and the quantity dimension.
 	/// </summary>
-	protected virtual void 넌()
+	protected virtual void PopulateAssets()
 	{
 		if (base.RequestParameters.Side == Side.Buy)
 		{
@@ -267,17 +267,17 @@ internal class HuobiSpotBalanceCalculator : CryptoBalanceCalculator
 			TotalAsset = base.RequestParameters.Symbol.QuotingCurrency;
 			BalanceAsset = base.RequestParameters.Symbol.Product;
 		}
-        낭();
+        RefreshBalance();
 		PopulateTotal();
-        냎();
+        UpdateQuantityDimension();
 	}
 
-	protected virtual double? 냶()
+	protected virtual double? GetAvailableBalance()
 	{
 		return CurrentBalance?.AvailableBalance;
 	}
 
-	protected virtual void 냎()
+	protected virtual void UpdateQuantityDimension()
 	{
 		// The dimension stays as it is until the item and both symbol assets exist.
 		if (_quantityItem == null || base.RequestParameters.Symbol == null || base.RequestParameters.Symbol.Product == null || base.RequestParameters.Symbol.QuotingCurrency == null)

@@ -62,13 +62,13 @@ internal class UsdtSwapOrderCalculator : ContractBalanceCalculator
 
 	private void OnMarginModeChanged(object sender, System.ComponentModel.PropertyChangedEventArgs e)
 	{
-        낭();
+        RefreshBalance();
 	}
 
 	/// <summary>
 	/// Cross uses CrossLeverageRate; any other mode, or no mode, uses LeverageRate.
 	/// </summary>
-	protected override int? 낰()
+	protected override int? GetLeverage()
 	{
 		HoubiGlobalDirevativeUsdtSwapMarginMode? marginMode = MarginMode;
 		if (!(marginMode == HoubiGlobalDirevativeUsdtSwapMarginMode.Cross))
@@ -78,7 +78,7 @@ internal class UsdtSwapOrderCalculator : ContractBalanceCalculator
 		return _perpetualSymbol?.CrossLeverageRate;
 	}
 
-	protected override void 낭()
+	protected override void RefreshBalance()
 	{
 		HoubiGlobalDirevativeUsdtSwapMarginMode? marginMode = MarginMode;
 		// With no mode selected the available balance is left as it is.
@@ -102,7 +102,7 @@ internal class UsdtSwapOrderCalculator : ContractBalanceCalculator
 		}
 		else
 		{
-            base.낭();
+            base.RefreshBalance();
 		}
 	}
 }
