@@ -79,19 +79,19 @@ namespace 낣
     {
     }
 
-    internal class 낣냯
+    internal class HuobiWssRequest
     {
     }
 
-    internal class 낣냬
+    internal class HuobiQuoteBase
     {
     }
 
-    internal class 낣낭
+    internal class HuobiRateLimits
     {
     }
 
-    internal class 낣넎
+    internal class HuobiKline
     {
     }
 
@@ -103,7 +103,7 @@ namespace 낣
 
 namespace 낰
 {
-    internal class 낰냲
+    internal class HuobiTradeTick
     {
     }
 }

@@ -10,7 +10,7 @@ namespace 낰
 
 		private string error;
 
-		private 낣.낣낭 limits;
+		private 낣.HuobiRateLimits limits;
 
 		public T Items
 		{
@@ -36,7 +36,7 @@ namespace 낰
 			}
 		}
 
-		public 낣.낣낭 Limits
+		public 낣.HuobiRateLimits Limits
 		{
 			get
 			{

@@ -6,7 +6,7 @@ using System;
 
 namespace 낣;
 
-internal class BestQuoteTick : 낣냬
+internal class BestQuoteTick : HuobiQuoteBase
 {
     private long timeStamp;
 

@@ -281,13 +281,13 @@ namespace 낣 {
             return System.Array.Empty<낣냡>();
         }
 
-        internal virtual 낣넎[] LoadHistory(T0 t, HuobiGlobalPeriod @as, HistoryType bo, System.DateTime bp, System.DateTime bq,
+        internal virtual HuobiKline[] LoadHistory(T0 t, HuobiGlobalPeriod @as, HistoryType bo, System.DateTime bp, System.DateTime bq,
             System.Threading.CancellationToken br, out string? bs)
         {
             return LoadHistory(t, @as, bp, bq, br, out bs);
         }
 
-        internal virtual 낣넎[] LoadHistory(T0 t, HuobiGlobalPeriod @as, DateTime bo, DateTime bp, System.Threading.CancellationToken bq, out string? br)
+        internal virtual HuobiKline[] LoadHistory(T0 t, HuobiGlobalPeriod @as, DateTime bo, DateTime bp, System.Threading.CancellationToken bq, out string? br)
         {
             // The kline suffix is both part of the request topic and the connection key. Requests
             // for one period therefore share a stream key.
@@ -295,7 +295,7 @@ namespace 낣 {
 
             // The From and To bounds are sent as Unix seconds. The request goes over the
             // market-data stream, so Connect must have run first.
-            var ret = SendWssRequest<낣넎[]>(new 낣낾() {
+            var ret = SendWssRequest<HuobiKline[]>(new 낣낾() {
                 Request = $"{("market.")}{t.HuobiSymbolId}{("history")}{str}",
                 From = bo.ToUnixSeconds(),
                 To = bp.ToUnixSeconds(),
@@ -303,7 +303,7 @@ namespace 낣 {
 
             br = ret.ErrorMessage;
 
-            return ret.Data ?? System.Array.Empty<낣넎>();
+            return ret.Data ?? System.Array.Empty<HuobiKline>();
         }
 
         protected virtual bool Login(string? t, string? @as, System.Threading.CancellationToken bo, out string? bp)
@@ -491,11 +491,11 @@ namespace 낣 {
                 // The first trade for a symbol goes out through OnNewL1 with no quote or detail.
                 // Every later trade goes through OnNewL1Trade. LastTrade is assigned after the
                 // raise, so handlers still see the previous trade on the entry.
-                case 낰.낰냲[] trades: foreach (var item in trades) { if (t.LastTrade == null) OnNewL1?.Invoke(t.Symbol, default, item, default); else OnNewL1Trade?.Invoke(t.Symbol, item); t.LastTrade = item; } break;
+                case 낰.HuobiTradeTick[] trades: foreach (var item in trades) { if (t.LastTrade == null) OnNewL1?.Invoke(t.Symbol, default, item, default); else OnNewL1Trade?.Invoke(t.Symbol, item); t.LastTrade = item; } break;
                 case 낣낿 detail: OnNewL1?.Invoke(t.Symbol, default,default, detail); t.MarketDetail = detail; break;
                 // Quotes follow the same rule: the first goes to OnNewL1 and later ones go to
                 // OnNewL1BidAsk. LastQuote is updated after the event is raised.
-                case 낣냬 quote: if (t.LastQuote == null) OnNewL1?.Invoke(t.Symbol, quote, default, default); else OnNewL1BidAsk?.Invoke(t.Symbol, quote); t.LastQuote = quote; break;
+                case HuobiQuoteBase quote: if (t.LastQuote == null) OnNewL1?.Invoke(t.Symbol, quote, default, default); else OnNewL1BidAsk?.Invoke(t.Symbol, quote); t.LastQuote = quote; break;
             }
         }
 
@@ -646,7 +646,7 @@ namespace 낣 {
             }
         }
 
-        protected 낣낻<TResult> SendWssRequest<TResult>(낣냯 t, System.Threading.CancellationToken @as, IStreamConnectionManager bo, StreamConnectionKey bp)
+        protected 낣낻<TResult> SendWssRequest<TResult>(HuobiWssRequest t, System.Threading.CancellationToken @as, IStreamConnectionManager bo, StreamConnectionKey bp)
         {
             var ret = bo.SendRequest(bp, t, @as);
 
@@ -657,7 +657,7 @@ namespace 낣 {
                 : (ret is 낣너 error ? new 낣낻<TResult>(error) : new 낣낻<TResult>());
         }
 
-        protected 낣낻<TResult> SendWssRequest<TResult>(낣냯 t, System.Threading.CancellationToken @as, StreamConnectionKey bo)
+        protected 낣낻<TResult> SendWssRequest<TResult>(HuobiWssRequest t, System.Threading.CancellationToken @as, StreamConnectionKey bo)
         {
             return SendWssRequest<TResult>(t, @as, _marketDataManager!, bo);
         }

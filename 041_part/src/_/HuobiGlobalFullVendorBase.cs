@@ -866,7 +866,7 @@ namespace 낣
 
         private void PushMark(
             TSymbol symbol,
-            낣넎 kline)
+            HuobiKline kline)
         {
             this.PushMessage(new Mark(
                 symbol.UniqueSymbolId,
@@ -877,7 +877,7 @@ namespace 낣
 
         private void PushLast(
             TSymbol symbol,
-            낣넎 kline)
+            HuobiKline kline)
         {
             // The last-price message is built from the candle close, with a size of 0.
             this.PushMessage(new Last(

@@ -265,7 +265,7 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
 
             // Any error aborts the whole load and returns only the bars gathered so far, after
             // reporting the error to the user.
-            낣넎[] obj = client.낿(t, 낒(period), ht, st, dateTime, ct, out var errorMessage);
+            HuobiKline[] obj = client.낿(t, 낒(period), ht, st, dateTime, ct, out var errorMessage);
             if (!string.IsNullOrEmpty(errorMessage))
             {
                 PushMessage(MessageDealTicket.CreateRefuseDealTicket(errorMessage));
@@ -274,7 +274,7 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
 
             if (obj != null)
             {
-                foreach (낣넎 bar in obj)
+                foreach (HuobiKline bar in obj)
                 {
                     DateTime time = bar.Time;
                     // Bars the client returns outside the current window are dropped, so
@@ -312,14 +312,14 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
 
         // Entries without trades are skipped before flattening. The st and et range is applied
         // afterwards, in the loop below.
-        List<낰냲> list2 = obj.Where(x => x.Trades != null).SelectMany(x => x.Trades).OrderByDescending(x => x.TimeStamp)
+        List<HuobiTradeTick> list2 = obj.Where(x => x.Trades != null).SelectMany(x => x.Trades).OrderByDescending(x => x.TimeStamp)
             .ToList();
         long num = 0L;
         // The list is sorted newest first, so walking it backwards yields trades oldest first, and
         // the loop can stop at the first trade after et.
         for (int num2 = list2.Count - 1; num2 >= 0; num2--)
         {
-            낰냲 trade = list2[num2];
+            HuobiTradeTick trade = list2[num2];
             long num3 = trade.Time.Ticks;
             if (num3 >= st.Ticks)
             {
@@ -414,7 +414,7 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
         return messageAsset;
     }
 
-    protected virtual HistoryItemBar 낿(낣넎 t)
+    protected virtual HistoryItemBar 낿(HuobiKline t)
     {
         HistoryItemBar historyItemBar = new HistoryItemBar();
         historyItemBar.Close = t.Close;
@@ -438,7 +438,7 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
         };
     }
 
-    private void HandleUpdate(T symbol, 낰냲 trade)
+    private void HandleUpdate(T symbol, HuobiTradeTick trade)
     {
         PushMessage(
             new TradingPlatform.BusinessLayer.Last(
@@ -455,12 +455,12 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
         );
     }
 
-    private void HandleUpdate(T symbol, 낣냬 quote)
+    private void HandleUpdate(T symbol, HuobiQuoteBase quote)
     {
         PushMessage(new TradingPlatform.BusinessLayer.Quote(symbol.UniqueSymbolId, quote.BidPrice, quote.BidSize, quote.AskPrice, quote.AskSize, quote.Time));
     }
 
-    private void HandleUpdate(T symbol, 낣냬 quote, 낰냲 trade, 낣낿 ticker)
+    private void HandleUpdate(T symbol, HuobiQuoteBase quote, HuobiTradeTick trade, 낣낿 ticker)
     {
         // A DayBar is created from the first source that is present, with ticker time taking
         // priority over quote and then trade time. It is pushed only if at least one source is

@@ -4,7 +4,7 @@ using System;
 // ReSharper disable once IdentifierTypo
 namespace 낣;
 
-internal class QuoteMessage : 낣냬
+internal class QuoteMessage : HuobiQuoteBase
 {
     private long timeStamp;
     private double askPrice;

@@ -56,7 +56,7 @@ internal class SpotVendor : MarketVendorBase<낣냿>
         if (count <= 0)
             count = 1;
 
-        낣넎[] bars;
+        HuobiKline[] bars;
         {
             // A single request is capped at 2000 bars, no matter how many periods the range
             // covers.
@@ -76,7 +76,7 @@ internal class SpotVendor : MarketVendorBase<낣냿>
         if (bars.Length == 0)
             return result;
 
-        foreach (낣넎 item in bars)
+        foreach (HuobiKline item in bars)
             result.Add(낿(item));
 
         // When the range needs more than 2000 bars, the older part is loaded separately. It runs
@@ -99,7 +99,7 @@ internal class SpotVendor : MarketVendorBase<낣냿>
         return result;
     }
 
-    protected override HistoryItemBar 낿(낣넎 bar)
+    protected override HistoryItemBar 낿(HuobiKline bar)
     {
         var item = base.낿(bar);
         // The bar's Volume value is also copied into QuoteAssetVolume.

@@ -5,7 +5,7 @@ namespace 낣;
 /// <summary>
 /// 구독하거나 구독 취소하는 경우 사용
 /// </summary>
-internal class SubscriptionRequest : 낣냯
+internal class SubscriptionRequest : HuobiWssRequest
 {
     #region Fields
 

@@ -154,7 +154,7 @@ namespace 낣
             {
                 // Page size is fixed at 50 for every paged call in this class, so a symbol with
                 // 120 trades takes three requests.
-                var items = 낿<낰.낰넀, 낰.낰냊<낰.낰넀>>((pageIndex) => { return GetTradeRecordsPage(symbol, pageIndex, (short)50, token); }, token, out string error, out 낣낭 limits);
+                var items = 낿<낰.낰넀, 낰.낰냊<낰.낰넀>>((pageIndex) => { return GetTradeRecordsPage(symbol, pageIndex, (short)50, token); }, token, out string error, out HuobiRateLimits limits);
                 var result = new 낰.낰낯<낰.낰넀[]>
                 {
                     Error = error,
@@ -185,7 +185,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                var items = 낿<낰.낰넉, 낰.낰냊<낰.낰넉>>((pageIndex) => { return GetOrdersPage(symbol, pageIndex, (short)50, token); }, token, out string error, out 낣낭 limits);
+                var items = 낿<낰.낰넉, 낰.낰냊<낰.낰넉>>((pageIndex) => { return GetOrdersPage(symbol, pageIndex, (short)50, token); }, token, out string error, out HuobiRateLimits limits);
                 var result = new 낰.낰낯<낰.낰넉[]>
                 {
                     Error = error,
@@ -223,7 +223,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                var items = 낿<낣냮, 낰.낰냛<낣냮>>((pageIndex) => { return GetHistoricalOrdersPage(symbol, tradeType, createDate, pageIndex, (short)50, token); }, token, out string error, out 낣낭 limits);
+                var items = 낿<낣냮, 낰.낰냛<낣냮>>((pageIndex) => { return GetHistoricalOrdersPage(symbol, tradeType, createDate, pageIndex, (short)50, token); }, token, out string error, out HuobiRateLimits limits);
                 var result = new 낰.낰낯<낣냮[]>
                 {
                     Error = error,
@@ -262,7 +262,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                var items = 낿<낰.낰넀, 낰.낰냊<낰.낰넀>>((pageIndex) => { return GetTradesByDatePage(symbol, createDate, pageIndex, (short)50, token); }, token, out string error, out 낣낭 limits);
+                var items = 낿<낰.낰넀, 낰.낰냊<낰.낰넀>>((pageIndex) => { return GetTradesByDatePage(symbol, createDate, pageIndex, (short)50, token); }, token, out string error, out HuobiRateLimits limits);
                 var result = new 낰.낰낯<낰.낰넀[]>
                 {
                     Error = error,
@@ -296,7 +296,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                var items = 낿<낰.낰넉, 낰.낰냊<낰.낰넉>>((pageIndex) => { return GetOrdersByDatePage(symbol, createDate, pageIndex, (short)50, token); }, token, out string error, out 낣낭 limits);
+                var items = 낿<낰.낰넉, 낰.낰냊<낰.낰넉>>((pageIndex) => { return GetOrdersByDatePage(symbol, createDate, pageIndex, (short)50, token); }, token, out string error, out HuobiRateLimits limits);
                 var result = new 낰.낰낯<낰.낰넉[]>
                 {
                     Error = error,

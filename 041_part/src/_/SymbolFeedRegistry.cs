@@ -9,8 +9,8 @@ namespace 낰;
 internal class SymbolFeedRegistry<TSymbol> where TSymbol : 낣.낣낙
     {
         private TSymbol _symbol;
-        private 낰냲 _lastTrade;
-        private 낣.낣냬 _lastQuote;
+        private HuobiTradeTick _lastTrade;
+        private 낣.HuobiQuoteBase _lastQuote;
         private 낣.낣낿 _marketDetail;
         private readonly IDictionary<낰냅, string> _keysByFeed;
         private readonly IDictionary<string, 낰냅> _feedsByKey;
@@ -34,7 +34,7 @@ internal class SymbolFeedRegistry<TSymbol> where TSymbol : 낣.낣낙
                 return _keysByFeed.Count;
             }
         }
-        internal 낰냲 LastTrade
+        internal HuobiTradeTick LastTrade
         {
             get
             {
@@ -45,7 +45,7 @@ internal class SymbolFeedRegistry<TSymbol> where TSymbol : 낣.낣낙
                 _lastTrade = value;
             }
         }
-        internal 낣.낣냬 LastQuote
+        internal 낣.HuobiQuoteBase LastQuote
         {
             get
             {

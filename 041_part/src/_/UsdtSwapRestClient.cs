@@ -146,7 +146,7 @@ namespace 낣
                 // Pages are requested 50 at a time through the generic pager, which receives only
                 // the page index. Symbol, page size and token are captured by the lambda, so every
                 // page uses the same contract and size.
-                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낿(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낿(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냖[]>
                 {
                     Error = error,
@@ -173,7 +173,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 낒(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 낒(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냴[]>
                 {
                     Error = error,
@@ -200,7 +200,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낭(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낭(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냖[]>
                 {
                     Error = error,
@@ -227,7 +227,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 넌(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 넌(symbol, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냴[]>
                 {
                     Error = error,
@@ -260,7 +260,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냮[] items = 낿<낣냮, 낰.낰냛<낣냮>>((short pageIndex) => 낿(symbol, transactionType, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냮[] items = 낿<낣냮, 낰.낰냛<낣냮>>((short pageIndex) => 낿(symbol, transactionType, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냮[]>
                 {
                     Error = error,
@@ -289,7 +289,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냮[] items = 낿<낣냮, 낰.낰냛<낣냮>>((short pageIndex) => 낒(symbol, transactionType, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냮[] items = 낿<낣냮, 낰.낰냛<낣냮>>((short pageIndex) => 낒(symbol, transactionType, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냮[]>
                 {
                     Error = error,
@@ -325,7 +325,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낿(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낿(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냖[]>
                 {
                     Error = error,
@@ -356,7 +356,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낒(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냖[] items = 낿<낣냖, 낰.낰냊<낣냖>>((short pageIndex) => 낒(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냖[]>
                 {
                     Error = error,
@@ -391,7 +391,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 낭(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 낭(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냴[]>
                 {
                     Error = error,
@@ -421,7 +421,7 @@ namespace 낣
         {
             return Task.Run(() =>
             {
-                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 넌(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out 낣낭 limits);
+                낣냴[] items = 낿<낣냴, 낰.낰냊<낣냴>>((short pageIndex) => 넌(symbol, days, pageIndex, 50, cancellationToken), cancellationToken, out string error, out HuobiRateLimits limits);
                 return new 낰.낰낯<낣냴[]>
                 {
                     Error = error,

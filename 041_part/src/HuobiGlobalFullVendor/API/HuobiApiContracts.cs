@@ -8,13 +8,13 @@ namespace HuobiGlobalFullVendor.API
     /// Contravariant in TSymbol, so a handler written for IHuobiSymbol can be used where a more
     /// specific symbol type is expected.
     /// </summary>
-    delegate void HuobiSymbolEventHandler<in TSymbol>(TSymbol symbol, 낣.낣넎 data) where TSymbol : IHuobiSymbol;
-    delegate void HuobiSymbolMessageHandler<in TSymbol>(TSymbol symbol, 낰.낰냲 message) where TSymbol : IHuobiSymbol;
+    delegate void HuobiSymbolEventHandler<in TSymbol>(TSymbol symbol, 낣.HuobiKline data) where TSymbol : IHuobiSymbol;
+    delegate void HuobiSymbolMessageHandler<in TSymbol>(TSymbol symbol, 낰.HuobiTradeTick message) where TSymbol : IHuobiSymbol;
     delegate void HuobiMessageHandler<in TSender>(TSender sender, HuobiOrderBook message);
     delegate void HuobiQuoteHandler<in TSymbol>(TSymbol symbol, IHuobiQuote quote) where TSymbol : IHuobiSymbol;
     delegate void HuobiUpdateHandler<in TSender>(TSender sender, HuobiOrderBook message);
-    delegate void HuobiSymbolUpdateHandler<in TSymbol>(TSymbol symbol, 낣.낣넎 data) where TSymbol : IHuobiSymbol;
-    delegate void HuobiQuoteUpdateHandler<in TSymbol>(TSymbol symbol, IHuobiQuote quote, 낰.낰냲 message, 낣.낣낿 details) where TSymbol : IHuobiSymbol;
+    delegate void HuobiSymbolUpdateHandler<in TSymbol>(TSymbol symbol, 낣.HuobiKline data) where TSymbol : IHuobiSymbol;
+    delegate void HuobiQuoteUpdateHandler<in TSymbol>(TSymbol symbol, IHuobiQuote quote, 낰.HuobiTradeTick message, 낣.낣낿 details) where TSymbol : IHuobiSymbol;
 
     /// <summary>
     /// Has no JsonConverter attribute, so without a string converter on the serializer the

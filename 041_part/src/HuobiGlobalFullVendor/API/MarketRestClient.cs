@@ -25,12 +25,12 @@ class MarketRestClient : HuobiAccountConnectionBase<낣냿>
 		return r ?? new 낣냡[0];
 	}
 
-	internal virtual 낣넎[] 낿(낣냿 symbol, HuobiGlobalPeriod period, int size, CancellationToken t, out string info)
+	internal virtual HuobiKline[] 낿(낣냿 symbol, HuobiGlobalPeriod period, int size, CancellationToken t, out string info)
 	{
 		// Requests a number of candles by size rather than by a time range.
 		var url = $"{restVendor.RestEndpoint}{Messages.__낝()}{symbol.HuobiSymbolId}{Messages.__냹()}{period.GetEnumMember()}{Messages.__낹()}{size}";
-		var r = 낿<낣넎[]>(url, t, out info);
-		return r ?? new 낣넎[0];
+		var r = 낿<HuobiKline[]>(url, t, out info);
+		return r ?? new HuobiKline[0];
 	}
 
 	internal override 낣냿[] 낿(CancellationToken t, out string info)

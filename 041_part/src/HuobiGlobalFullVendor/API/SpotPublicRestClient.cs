@@ -20,12 +20,12 @@ class SpotPublicRestClient : 낰내<낣냒, 낣냪, 낣냟, 낣냖, 낣냴>
 		return r ?? new 낣냡[0];
 	}
 
-	internal 낣넎[] 낿(낣냒 symbol, HuobiGlobalPeriod period, DateTime from, DateTime to, CancellationToken t, out string info)
+	internal HuobiKline[] 낿(낣냒 symbol, HuobiGlobalPeriod period, DateTime from, DateTime to, CancellationToken t, out string info)
 	{
 		// The range is sent as Unix seconds, so sub-second parts of from and to are dropped.
 		var url = $"{낻내.RestEndpoint}{Messages.__넀()}{symbol.HuobiSymbolId}{Messages.__냹()}{period.GetEnumMember()}{Messages.__넉()}{from.ToUnixSeconds()}{Messages.__낥()}{to.ToUnixSeconds()}";
-		var r = 낿<낣넎[]>(url, t, out info);
-		return r ?? new 낣넎[0];
+		var r = 낿<HuobiKline[]>(url, t, out info);
+		return r ?? new HuobiKline[0];
 	}
 
 	internal override 낣냒[] 낿(CancellationToken t, out string info)
