@@ -46,7 +46,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
     public override ConnectionResult Connect(ConnectRequestParameters parameters)
     {
         var token = parameters.CancellationToken;
-        var exchangeInfo = 낙.낙내.낿(this.ApiClient.GetExchangeInfoAsync(BinanceRequestPriority.High, token), out var error);
+        var exchangeInfo = 낙.BinanceResponseExtensions.GetResult(this.ApiClient.GetExchangeInfoAsync(BinanceRequestPriority.High, token), out var error);
         if (error != null)
             return ConnectionResult.CreateFail(error.ToString(), null);
         if (token.IsCancellationRequested)
@@ -203,7 +203,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
         var end = historyTo.ToUnixMilliseconds();
         while (start <= end && !cancellationToken.IsCancellationRequested)
         {
-            var bars = 낙.낙내.낿(this.ApiClient.GetCandlestickDataAsync(requestParameters.SymbolId, aggregation, start, end, BinanceRequestPriority.Medium, cancellationToken), out var error);
+            var bars = 낙.BinanceResponseExtensions.GetResult(this.ApiClient.GetCandlestickDataAsync(requestParameters.SymbolId, aggregation, start, end, BinanceRequestPriority.Medium, cancellationToken), out var error);
             if (error != null)
                 this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(error.ToString()));
             if (bars == null || bars.Length == 0)
@@ -239,7 +239,7 @@ internal abstract class MarketDataVendorBase : BinanceVendorBase, ISymbolVendor,
         var maxTradeId = 0L;
         while (s < e)
         {
-            var response = 낙.낙내.낿(this.ApiClient.GetAggregatedTradesHistoryAsync(new()
+            var response = 낙.BinanceResponseExtensions.GetResult(this.ApiClient.GetAggregatedTradesHistoryAsync(new()
             {
                 Symbol = requestParameters.SymbolId, StartTime = s, Limit = 1000,
             }, BinanceRequestPriority.Medium, token), out var error);

@@ -25,7 +25,7 @@ internal class SpotListenKeyUserDataStream : ListenKeyUserDataStream
 
     public override StreamConnectionManagerConfig CreateConfig(CancellationToken cancellationToken)
     {
-        this.context.Cache.ListenKey = 낙.낙내.낿(this.client.CreateListenKeyAsync(BinanceRequestPriority.High, cancellationToken), out _);
+        this.context.Cache.ListenKey = 낙.BinanceResponseExtensions.GetResult(this.client.CreateListenKeyAsync(BinanceRequestPriority.High, cancellationToken), out _);
         return this.config;
     }
 }

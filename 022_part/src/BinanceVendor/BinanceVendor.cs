@@ -1010,7 +1010,7 @@ public class BinanceVendor : MultiVendor
 		{
 			var timer = Stopwatch.StartNew();
 
-			낙.낙내.낿<object>(
+			낙.BinanceResponseExtensions.GetResult<object>(
 				this.testConnectivityClient.TestConnectivityAsync(
 					BinanceRequestPriority.RealTimeOrder,
 					this.context.ConnectionCancellation),

@@ -80,7 +80,7 @@ namespace 낗
 			}
 			connectingProgress.Report(a.co.넌낿());
 			BinanceError binanceError;
-			base.Context.Cache.AccountInfo = this.ApiClient.GetAccountInformationAsync(BinanceRequestPriority.High, cancellationToken).낿(out binanceError);
+			base.Context.Cache.AccountInfo = this.ApiClient.GetAccountInformationAsync(BinanceRequestPriority.High, cancellationToken).GetResult(out binanceError);
 			if (binanceError != null)
 			{
 				return ConnectionResult.CreateFail(binanceError.ToString(), null);
@@ -97,7 +97,7 @@ namespace 낗
 				connectingProgress.Report(a.co.넌낒());
 				// A rebate lookup error is not checked, so a failure there does not fail the
 				// connection.
-				base.Context.Cache.RebatesInfo = this.ApiClient.GetUserRebatesInfoAsync(base.Context.Settings.BrokerId, BinanceRequestPriority.High, cancellationToken).낿(out binanceError);
+				base.Context.Cache.RebatesInfo = this.ApiClient.GetUserRebatesInfoAsync(base.Context.Settings.BrokerId, BinanceRequestPriority.High, cancellationToken).GetResult(out binanceError);
 				if (cancellationToken.IsCancellationRequested)
 				{
 					return ConnectionResult.CreateCancelled(a.co.낰());
@@ -372,7 +372,7 @@ namespace 낗
 
 		private protected virtual IList<BinanceOrder> 낿(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
 		{
-			return this.ApiClient.GetCurrentOpenOrdersAsync(null, null, priority, token).낿(out error);
+			return this.ApiClient.GetCurrentOpenOrdersAsync(null, null, priority, token).GetResult(out error);
 		}
 
 		public override TradingOperationResult PlaceOrder(PlaceOrderRequestParameters request)
@@ -396,7 +396,7 @@ namespace 낗
 					return TradingOperationResult.CreateError(request.RequestId, a.co.넌냂());
 				}
 				BinanceNewOCOQueryParams newOcoOrderParameters = Factory.낒(request);
-				BinanceOCO binanceOCO = ocoClient.NewOcoAsync(newOcoOrderParameters, BinanceRequestPriority.High, request.CancellationToken).낿(out binanceError);
+				BinanceOCO binanceOCO = ocoClient.NewOcoAsync(newOcoOrderParameters, BinanceRequestPriority.High, request.CancellationToken).GetResult(out binanceError);
 				if (binanceOCO != null)
 				{
 					clientOrderId = binanceOCO.OrderListId.ToString();
@@ -451,7 +451,7 @@ namespace 낗
 					}
 				}
 				BinanceNewOrderQueryParams newOrderParameters = Factory.낿(request);
-				BinanceOrder binanceOrder2 = this.ApiClient.NewOrderAsync(newOrderParameters, BinanceRequestPriority.High, request.CancellationToken).낿(out binanceError);
+				BinanceOrder binanceOrder2 = this.ApiClient.NewOrderAsync(newOrderParameters, BinanceRequestPriority.High, request.CancellationToken).GetResult(out binanceError);
 				if (binanceOrder2 != null)
 				{
 					clientOrderId = binanceOrder2.OrderId.ToString();
@@ -486,7 +486,7 @@ namespace 낗
 			BinanceCancelOrderQueryParams cancelOrderParams = Factory.낿(request);
 			cancelOrderParams.OrderType = binanceOrder.OrderType;
 			BinanceError binanceError;
-			BinanceOrder binanceOrder2 = this.ApiClient.CancelOrderAsync(cancelOrderParams, BinanceRequestPriority.High, request.CancellationToken).낿(out binanceError);
+			BinanceOrder binanceOrder2 = this.ApiClient.CancelOrderAsync(cancelOrderParams, BinanceRequestPriority.High, request.CancellationToken).GetResult(out binanceError);
 			if (binanceError != null)
 			{
 				string arg = $"{binanceError}{a.co.낒낰()}{request.Symbol.Name}{a.co.냯()}";
@@ -528,7 +528,7 @@ namespace 낗
 			BinanceCancelOrderQueryParams cancelOrderParams = Factory.낿(request);
 			cancelOrderParams.OrderType = binanceOrder.OrderType;
 			BinanceError binanceError;
-			BinanceOrder binanceOrder2 = this.ApiClient.CancelOrderAsync(cancelOrderParams, BinanceRequestPriority.High, request.CancellationToken).낿(out binanceError);
+			BinanceOrder binanceOrder2 = this.ApiClient.CancelOrderAsync(cancelOrderParams, BinanceRequestPriority.High, request.CancellationToken).GetResult(out binanceError);
 			if (binanceError != null)
 			{
 				string arg = $"{binanceError}{a.co.낒낰()}{binanceOrder.Symbol}{a.co.냯()}";
@@ -568,7 +568,7 @@ namespace 낗
 		private protected virtual void 낿(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
 		{
 			BinanceError binanceError;
-			this.낿(symbol, this.ApiClient.CancelAllOrdersAsync(symbol, isIsolated, BinanceRequestPriority.High, token).낿(out binanceError), binanceError);
+			this.낿(symbol, this.ApiClient.CancelAllOrdersAsync(symbol, isIsolated, BinanceRequestPriority.High, token).GetResult(out binanceError), binanceError);
 		}
 
 		/// <summary>
@@ -808,7 +808,7 @@ namespace 낗
 			long num = value.ToUnixMilliseconds();
 			long num2 = value2.ToUnixMilliseconds();
 			BinanceError binanceError;
-			BinanceDeposit[] array = binanceWalletHistoryClient.GetDepositHistoryAsync(num, num2, BinanceRequestPriority.Normal, cancellationToken).낿(out binanceError);
+			BinanceDeposit[] array = binanceWalletHistoryClient.GetDepositHistoryAsync(num, num2, BinanceRequestPriority.Normal, cancellationToken).GetResult(out binanceError);
 			if (binanceError != null)
 			{
 				base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(binanceError.ToString()));
@@ -868,7 +868,7 @@ namespace 낗
 			long num = value.ToUnixMilliseconds();
 			long num2 = value2.ToUnixMilliseconds();
 			BinanceError binanceError;
-			BinanceWithdraw[] array = binanceWalletHistoryClient.GetWithdrawHistoryAsync(num, num2, BinanceRequestPriority.Normal, cancellationToken).낿(out binanceError);
+			BinanceWithdraw[] array = binanceWalletHistoryClient.GetWithdrawHistoryAsync(num, num2, BinanceRequestPriority.Normal, cancellationToken).GetResult(out binanceError);
 			if (binanceError != null)
 			{
 				base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(binanceError.ToString()));
@@ -932,7 +932,7 @@ namespace 낗
 				StartTime = new long?(value.ToUnixMilliseconds()),
 				EndTime = new long?(value2.ToUnixMilliseconds()),
 				Limit = new int?(1000)
-			}, BinanceRequestPriority.Normal, cancellationToken).낿(out binanceError);
+			}, BinanceRequestPriority.Normal, cancellationToken).GetResult(out binanceError);
 			// A null or empty array yields an empty report.
 			if (binanceError != null || array == null || array.Length == 0)
 			{
@@ -1327,7 +1327,7 @@ namespace 낗
 									OrderId = new long?(binanceOrder2.OrderId),
 									IsIsolated = binanceOrder2.IsIsolated,
 									OrderType = binanceOrder2.OrderType
-								}, BinanceRequestPriority.High, token).낿(out queryError);
+								}, BinanceRequestPriority.High, token).GetResult(out queryError);
 								if (queryError != null)
 								{
 									if (logger != null)

@@ -80,7 +80,7 @@ namespace 낗
             // Premium indices are loaded before base.Connect so mark and funding data are cached
             // before any subscription arrives. A failed or cancelled request aborts the
             // connection.
-            BinancePremiumIndex[] premiumIndices = this.marketDataClient.GetPremiumIndicesAsync(BinanceRequestPriority.Low, cancellationToken).낿(out BinanceError error);
+            BinancePremiumIndex[] premiumIndices = this.marketDataClient.GetPremiumIndicesAsync(BinanceRequestPriority.Low, cancellationToken).GetResult(out BinanceError error);
             if (error != null)
             {
                 return ConnectionResult.CreateFail(error.ToString(), null);
@@ -501,7 +501,7 @@ namespace 낗
                     Symbol = symbol.Name,
                 };
 
-                var result = this.marketDataClient.GetOpenInterestHistoryAsync(queryParams, BinanceRequestPriority.Medium, cancellationToken).낿(out var error);
+                var result = this.marketDataClient.GetOpenInterestHistoryAsync(queryParams, BinanceRequestPriority.Medium, cancellationToken).GetResult(out var error);
                 if (error != null)
                 {
                     this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(error.ToString()));
@@ -552,7 +552,7 @@ namespace 낗
                     return;
                 }
 
-                var quotes = this.ApiClient.GetBookTickersAsync(BinanceRequestPriority.Low, token).낿(out BinanceError error);
+                var quotes = this.ApiClient.GetBookTickersAsync(BinanceRequestPriority.Low, token).GetResult(out BinanceError error);
                 if (error != null)
                 {
                     Core.Instance.Loggers.Log($"{낙.낭낭낄.낭낁낌}: {error}", LoggingLevel.Error);
@@ -623,7 +623,7 @@ namespace 낗
                     Symbol = symbol.Name,
                 };
 
-                var result = this.marketDataClient.GetOpenInterestHistoryAsync(queryParams, BinanceRequestPriority.Medium, cancellationToken).낿(out var _);
+                var result = this.marketDataClient.GetOpenInterestHistoryAsync(queryParams, BinanceRequestPriority.Medium, cancellationToken).GetResult(out var _);
                 var lastItem = result?.LastOrDefault();
                 if (lastItem != null)
                 {
@@ -760,7 +760,7 @@ namespace 낗
                     Limit = 1000,
                 };
 
-                var result = this.marketDataClient.GetFundingRateHistoryAsync(queryParams, BinanceRequestPriority.Medium, cancellationToken).낿(out _);
+                var result = this.marketDataClient.GetFundingRateHistoryAsync(queryParams, BinanceRequestPriority.Medium, cancellationToken).GetResult(out _);
                 if (result == null)
                 {
                     break;

@@ -23,7 +23,7 @@ internal class MarginMarketDataVendor(StreamConnectionManager.Models.StreamConne
         }
 
         var 원격시그널 = client.GetAllCrossMarginPairsAsync(BinanceRequestPriority.Medium, token);
-        var 결과 = 낙내.낿(원격시그널, out var 오류);
+        var 결과 = BinanceResponseExtensions.GetResult(원격시그널, out var 오류);
 
         if (오류 != null) { throw new InvalidOperationException(오류.ToString()); }
 

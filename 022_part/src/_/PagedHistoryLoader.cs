@@ -83,7 +83,7 @@ namespace 낙
 
                     // A failed request yields null, which is handled like an empty page: the slice
                     // ends and nothing is retried.
-                    var items = 낙내.낿(itemsLoader(intervalStartTime, intervalEndTime, request.CancellationToken), out BinanceError _);
+                    var items = BinanceResponseExtensions.GetResult(itemsLoader(intervalStartTime, intervalEndTime, request.CancellationToken), out BinanceError _);
 
                     if (items is null || items.Length == 0)
                     {

@@ -99,7 +99,7 @@ internal class SymbolHistoryCache<T> : IDisposable where T : IBinanceUniqueObjec
 
                         page = null;
 
-                        page = 낙내.낿<T[]>(_loader(request.Symbol, fromMs, toMs, cancellation), out _);
+                        page = BinanceResponseExtensions.GetResult<T[]>(_loader(request.Symbol, fromMs, toMs, cancellation), out _);
 
                         if (cancellation.IsCancellationRequested)
                             break;

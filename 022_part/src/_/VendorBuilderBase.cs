@@ -340,14 +340,14 @@ namespace 낗
         /// </summary>
         private BinanceAPI.Models.MarketData.BinanceTicker[] GetTickers(CancellationToken token)
         {
-            var result = 낙내.낿(marketDataApiClient.GetTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
+            var result = BinanceResponseExtensions.GetResult(marketDataApiClient.GetTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
 
             return result;
         }
 
         private BinanceAPI.Models.MarketData.BinanceSymbolPriceTicker[] GetPriceTickers(CancellationToken token)
         {
-            var result = 낙내.낿(marketDataApiClient.GetPriceTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
+            var result = BinanceResponseExtensions.GetResult(marketDataApiClient.GetPriceTickersAsync(BinanceAPI.Clients.Models.ApiLimits.BinanceRequestPriority.Normal, token), out BinanceAPI.Models.BinanceError _);
 
             return result;
         }

@@ -33,7 +33,7 @@ namespace 낙
 				_client = new Lazy<IBinanceTradingClient>(() => CreateClient(vendor));
 				// Account information is cached and refreshed at most every 5 seconds, so repeated
 				// lookups within that window reuse the last result.
-				_accountInformation = new UpdatableDataSource<BinanceAccountInformation>((CancellationToken token) => 낙내.낿(_client.Value.GetAccountInformationAsync(BinanceRequestPriority.High, token), out var _), TimeSpan.FromSeconds(5));
+				_accountInformation = new UpdatableDataSource<BinanceAccountInformation>((CancellationToken token) => BinanceResponseExtensions.GetResult(_client.Value.GetAccountInformationAsync(BinanceRequestPriority.High, token), out var _), TimeSpan.FromSeconds(5));
 			}
 
 			private protected abstract IBinanceTradingClient CreateClient(VendorContext vendor);
@@ -321,7 +321,7 @@ namespace 낙
 			{
 				// Blocks until the transfer call finishes; an error is reported as a refusal, and
 				// a null result with no error reports nothing.
-				BinanceTransferResult binanceTransferResult = 낙내.낿(binanceTransferClient.TransferAsync(new BinanceTransferQueryParams
+				BinanceTransferResult binanceTransferResult = BinanceResponseExtensions.GetResult(binanceTransferClient.TransferAsync(new BinanceTransferQueryParams
 				{
 					Direction = direction,
 					Asset = asset,

@@ -164,7 +164,7 @@ namespace BinanceVendor.Business
                     .GetMaxBorrowableAsync(Key.Asset, Key.Pair,
                     BinanceRequestPriority.UaC, cancellation);
 
-                var maxBorrowable = 낙내.낿(task, out _);
+                var maxBorrowable = BinanceResponseExtensions.GetResult(task, out _);
 
                 return maxBorrowable;
             }

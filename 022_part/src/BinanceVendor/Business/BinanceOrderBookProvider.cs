@@ -125,7 +125,7 @@ namespace BinanceVendor.Business
 
                     // A null snapshot leaves the queue filled and the book unset, so the next diff
                     // starts a new request.
-                    var snapshot = 낙내.낿(task, out _);
+                    var snapshot = BinanceResponseExtensions.GetResult(task, out _);
 
                     if (snapshot is null)
                         return;

@@ -58,7 +58,7 @@ internal abstract class ListenKeyUserDataStream : UserDataStreamBase
 	{
 		// The keep-alive ping passes the key even when it is null. Any failure is returned through
 		// error instead of being thrown.
-		낙내.낿<object>(this._tradingClient.PingListenKeyAsync(this._context.Cache.ListenKey?.Value, BinanceRequestPriority.Level1, cancellationToken), out error);
+		BinanceResponseExtensions.GetResult<object>(this._tradingClient.PingListenKeyAsync(this._context.Cache.ListenKey?.Value, BinanceRequestPriority.Level1, cancellationToken), out error);
 	}
 
 }

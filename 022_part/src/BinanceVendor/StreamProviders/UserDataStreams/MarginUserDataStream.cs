@@ -73,7 +73,7 @@ internal class MarginUserDataStream : UserDataStreamBase
 		// The expiry is cleared first, so a failed renewal leaves no stale expiry that would
 		// trigger repeated renewals.
 		this._expirationTime = default;
-		this._token = 낙내.낿(this._bm.CreateListenTokenAsync(BinanceRequestPriority.None, cancellationToken), out var error);
+		this._token = BinanceResponseExtensions.GetResult(this._bm.CreateListenTokenAsync(BinanceRequestPriority.None, cancellationToken), out var error);
 
 		// Failures throw here. During the connection check, the catch turns them into a returned
 		// error.
