@@ -677,7 +677,7 @@ namespace 낗
 					CancellationToken = cancellationToken
 				}).Cast<BinanceOrder>())
 				{
-					DateTime dateTime = 낙.낙냹.낿(binanceOrder).AsUnixMillisecondsToDateTime();
+					DateTime dateTime = binanceOrder.GetCreatedTime().AsUnixMillisecondsToDateTime();
 					long? goodTillDate = binanceOrder.GoodTillDate;
 					DateTime value3 = (goodTillDate != null) ? goodTillDate.GetValueOrDefault().AsUnixMillisecondsToDateTime() : default(DateTime);
 					// One order type has its stop price zeroed before display.
@@ -686,7 +686,7 @@ namespace 낗
 						binanceOrder.StopPrice = decimal.Zero;
 					}
 					string clientOrderId;
-					낙.낙냨.Current.낿(base.Context.VendorName, binanceOrder.ClientOrderId, out clientOrderId);
+					낙.BinanceBrokerIdManager.Current.TryExtractOrderId(base.Context.VendorName, binanceOrder.ClientOrderId, out clientOrderId);
 					ReportRow row = new ReportRow();
 					row.AddCell(dateTime, new DateTimeFormattingDescription(dateTime));
 					row.AddCell(낙.BinanceSymbolInfo.너(binanceSymbol), null);

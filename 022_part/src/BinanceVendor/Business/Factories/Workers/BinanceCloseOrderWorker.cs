@@ -32,7 +32,7 @@ namespace BinanceVendor.Business.Factories.Workers
             OrderType = parameters.OrderType,
             WorkingType = vendor.Settings.SlTpTriggerPrice == PnlCalculationPrice.낒냰낾 ? a.co.넍() : a.co.낒냩(),
             StopPrice = parameters.Price,
-            NewClientOrderId = 낙냨.Current.낿(vendor.VendorName, string.Empty)
+            NewClientOrderId = BinanceBrokerIdManager.Current.CreateClientOrderId(vendor.VendorName, string.Empty)
         };
     }
 }
