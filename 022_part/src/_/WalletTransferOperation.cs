@@ -219,7 +219,7 @@ namespace 낙
 
 		public bool 낿(SettingItemRelationParameters parameters)
 		{
-			if (낙넀.낿(parameters.RelationValuesByParentItem.Keys, out int direction))
+			if (VendorSettingsExtensions.TryGetSetting(parameters.RelationValuesByParentItem.Keys, out int direction))
 			{
 				SettingItem dependentItem = parameters.DependentItem;
 				SettingItemSelector inst;
@@ -251,7 +251,7 @@ namespace 낙
 		public bool 낒(SettingItemRelationParameters parameters)
 		{
 			ICollection<SettingItem> keys;
-			if (낙넀.낿(keys = parameters.RelationValuesByParentItem.Keys, out int direction) && 낙넀.낿(keys, out string asset))
+			if (VendorSettingsExtensions.TryGetSetting(keys = parameters.RelationValuesByParentItem.Keys, out int direction) && VendorSettingsExtensions.TryGetSetting(keys, out string asset))
 			{
 				SettingItem dependentItem = parameters.DependentItem;
 				SettingItemDoubleWithLink inst;
@@ -267,7 +267,7 @@ namespace 낙
 							inst.Value = 0.0;
 							inst.Maximum = num.Value;
 							inst.Dimension = asset;
-							inst.LinkText = 낙낹.낿(inst);
+							inst.LinkText = SettingItemDoubleExtensions.FormatMaximum(inst);
 						}
 					});
 					return true;
@@ -278,7 +278,7 @@ namespace 낙
 
 		public void 낿(IList<SettingItem> settings)
 		{
-			if (!낙넀.낿(settings, out int direction) || !낙넀.낿(settings, out string asset))
+			if (!VendorSettingsExtensions.TryGetSetting(settings, out int direction) || !VendorSettingsExtensions.TryGetSetting(settings, out string asset))
 			{
 				return;
 			}
@@ -293,7 +293,7 @@ namespace 낙
 					if (settingItemDoubleWithLink.Maximum != value)
 					{
 						settingItemDoubleWithLink.Maximum = value;
-						settingItemDoubleWithLink.LinkText = 낙낹.낿(settingItemDoubleWithLink);
+						settingItemDoubleWithLink.LinkText = SettingItemDoubleExtensions.FormatMaximum(settingItemDoubleWithLink);
 					}
 				}
 			});
@@ -301,16 +301,16 @@ namespace 낙
 
 		public string 낒(IList<SettingItem> settings)
 		{
-			if (!낙넀.낿(settings, out int direction) || !낙넀.낿(settings, out string asset) || !낙넀.낿(settings, out double amount))
+			if (!VendorSettingsExtensions.TryGetSetting(settings, out int direction) || !VendorSettingsExtensions.TryGetSetting(settings, out string asset) || !VendorSettingsExtensions.TryGetSetting(settings, out double amount))
 			{
 				return null;
 			}
-			return $"{loc._(a.co.낒냽(), null, a.co.낒낝())}{a.co.냽()}{낙냥.낿(amount, asset, -8)}{a.co.냽()}{loc._(낿(direction), null, a.co.낒낝())}{a.co.낒냯()}";
+			return $"{loc._(a.co.낒냽(), null, a.co.낒낝())}{a.co.냽()}{BinanceVendor.DoubleExtensions.ToString(amount, asset, -8)}{a.co.냽()}{loc._(낿(direction), null, a.co.낒낝())}{a.co.낒냯()}";
 		}
 
 		public void 낭(IList<SettingItem> settings)
 		{
-			if (!낙넀.낿(settings, out int direction) || !낙넀.낿(settings, out string asset) || !낙넀.낿(settings, out double amount))
+			if (!VendorSettingsExtensions.TryGetSetting(settings, out int direction) || !VendorSettingsExtensions.TryGetSetting(settings, out string asset) || !VendorSettingsExtensions.TryGetSetting(settings, out double amount))
 			{
 				return;
 			}
@@ -333,7 +333,7 @@ namespace 낙
 				}
 				else if (binanceTransferResult != null)
 				{
-					SendMessage(MessageDealTicket.CreateInfoDealTicket(a.co.낒낹(), a.co.낒내() + 낙냥.낿(amount, asset, -8)));
+					SendMessage(MessageDealTicket.CreateInfoDealTicket(a.co.낒낹(), a.co.낒내() + BinanceVendor.DoubleExtensions.ToString(amount, asset, -8)));
 				}
 			}
 		}
