@@ -54,9 +54,9 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
         if (Context.UserActivityObserver != null)
         {
             Context.UserActivityObserver.낿();
-            Context.UserActivityObserver.낿(OnLastTradesSymbolsChanged);
+            Context.UserActivityObserver.Changed += OnLastTradesSymbolsChanged;
             // Rank slot 0 holds recently traded symbols; slot 1 holds balance-derived symbols.
-            SymbolComparer?.낿(0, Context.UserActivityObserver.LastTradesSymbols);
+            SymbolComparer?.SetPriority(0, Context.UserActivityObserver.LastTradesSymbols);
         }
 
         return base.Connect(parameters);
@@ -71,7 +71,7 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
 
         if (Context.UserActivityObserver != null)
         {
-            Context.UserActivityObserver.낒(OnLastTradesSymbolsChanged);
+            Context.UserActivityObserver.Changed -= OnLastTradesSymbolsChanged;
             Context.UserActivityObserver.낒();
         }
 
@@ -116,7 +116,7 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
         {
             balanceSymbolsRanked = true;
             var balanceSymbols = BuildBalanceSymbols(res);
-            SymbolComparer.낿(1, balanceSymbols);
+            SymbolComparer.SetPriority(1, balanceSymbols);
         }
 
         return res;
@@ -229,7 +229,7 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
 
     private void OnLastTradesSymbolsChanged()
     {
-        SymbolComparer?.낿(0, Context.UserActivityObserver.LastTradesSymbols);
+        SymbolComparer?.SetPriority(0, Context.UserActivityObserver.LastTradesSymbols);
     }
 
     private protected virtual void RefreshBalances(CancellationToken token)
