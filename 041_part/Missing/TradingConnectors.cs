@@ -55,7 +55,7 @@ namespace HuobiGlobalFullVendor
                 // The account's order events (fills and the exchange's cancels reach the core) and its balance updates.
                 privateStream = new HuobiPrivateStream(Connection.Endpoint.TradingWss, Connection.Endpoint.ApiKey, Connection.Endpoint.SecretKey);
                 privateStream.Data += OnPrivateData;
-                privateStream.Connect(parameters.CancellationToken, 낰.HuobiSpotTopics.낻넁, 낰.HuobiSpotTopics.낻냧);
+                privateStream.Connect(parameters.CancellationToken, 낰.HuobiSpotTopics.Orders, 낰.HuobiSpotTopics.AccountsUpdate);
                 return result;
             }
             catch (Exception ex)
@@ -79,7 +79,7 @@ namespace HuobiGlobalFullVendor
         /// </summary>
         private void OnPrivateData(string channel, JToken data)
         {
-            if (channel == 낰.HuobiSpotTopics.낻냧 && data != null)
+            if (channel == 낰.HuobiSpotTopics.AccountsUpdate && data != null)
             {
                 // An account update (the part's HuobiBalanceUpdate): a currency's balance and available amount after
                 // a change; the part's spot vendor takes those of its own account only.

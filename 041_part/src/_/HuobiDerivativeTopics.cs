@@ -6,21 +6,21 @@ namespace 낰
 	/// </summary>
 	internal class HuobiDerivativeTopics
 	{
-		public const string 낻날 = "orders";
+		public const string Orders = "orders";
 
-		public const string 낻남 = "trigger_order";
+		public const string TriggerOrder = "trigger_order";
 
-		public const string 낻낺 = "accounts";
+		public const string Accounts = "accounts";
 
-		public const string 낻낚 = "positions";
+		public const string Positions = "positions";
 
-		public const string 낻냸 = "orders_cross";
+		public const string OrdersCross = "orders_cross";
 
-		public const string 낻낸 = "trigger_order_cross";
+		public const string TriggerOrderCross = "trigger_order_cross";
 
-		public const string 낻낦 = "accounts_cross";
+		public const string AccountsCross = "accounts_cross";
 
-		public const string 낻낽 = "positions_cross";
+		public const string PositionsCross = "positions_cross";
 
 		public HuobiDerivativeTopics()
 		{

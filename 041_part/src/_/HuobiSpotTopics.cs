@@ -9,11 +9,11 @@ namespace 낰
 		/// <summary>
 		/// Subscription topics; "#*" and "#2" are suffixes sent as part of the topic.
 		/// </summary>
-		public const String 낻넁 = "orders#*";
+		public const String Orders = "orders#*";
 
-		public const String 낻넏 = "trade.clearing#*";
+		public const String TradeClearing = "trade.clearing#*";
 
-		public const String 낻냧 = "accounts.update#2";
+		public const String AccountsUpdate = "accounts.update#2";
 
 		public HuobiSpotTopics()
 		{
