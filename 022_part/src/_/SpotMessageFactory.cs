@@ -26,7 +26,7 @@ namespace 낗
             var message = base.낿(trade);
             // The side comes from whether the account was the buyer on this trade.
             message.Side = trade.IsBuyer ? TradingPlatform.BusinessLayer.Side.Buy : TradingPlatform.BusinessLayer.Side.Sell;
-            vendorContext.UserActivityObserver?.낿(message.SymbolId, message.DateTime);
+            vendorContext.UserActivityObserver?.Update(message.SymbolId, message.DateTime);
             return message;
         }
     }

@@ -53,7 +53,7 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
     {
         if (Context.UserActivityObserver != null)
         {
-            Context.UserActivityObserver.낿();
+            Context.UserActivityObserver.Load();
             Context.UserActivityObserver.Changed += OnLastTradesSymbolsChanged;
             // Rank slot 0 holds recently traded symbols; slot 1 holds balance-derived symbols.
             SymbolComparer?.SetPriority(0, Context.UserActivityObserver.LastTradesSymbols);
@@ -72,7 +72,7 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
         if (Context.UserActivityObserver != null)
         {
             Context.UserActivityObserver.Changed -= OnLastTradesSymbolsChanged;
-            Context.UserActivityObserver.낒();
+            Context.UserActivityObserver.Save();
         }
 
         base.Disconnect();

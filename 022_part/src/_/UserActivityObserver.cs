@@ -12,7 +12,7 @@ namespace 낙
 	/// </summary>
 	internal class UserActivityObserver
 	{
-		public const string 낒넆낶 = "./../../../Temp/Binance/UserActivity";
+		public const string DefaultFolder = "./../../../Temp/Binance/UserActivity";
 
 		private readonly string _filePath;
 
@@ -43,16 +43,16 @@ namespace 낙
 			_sync = new object();
 		}
 
-		public void 낿(string symbol, DateTime lastTradeDate)
+		public void Update(string symbol, DateTime lastTradeDate)
 		{
-			낿(new BinanceLastTradeInfo
+			Update(new BinanceLastTradeInfo
 			{
 				Symbol = symbol,
 				LastTradeDate = lastTradeDate
 			});
 		}
 
-		public void 낿(BinanceLastTradeInfo info)
+		public void Update(BinanceLastTradeInfo info)
 		{
 			lock (_sync)
 			{
@@ -69,7 +69,7 @@ namespace 낙
 			OnChanged();
 		}
 
-		public void 낿()
+		public void Load()
 		{
 			if (string.IsNullOrEmpty(_filePath))
 			{
@@ -98,7 +98,7 @@ namespace 낙
 			}
 		}
 
-		public void 낒()
+		public void Save()
 		{
 			if (string.IsNullOrEmpty(_filePath))
 			{
