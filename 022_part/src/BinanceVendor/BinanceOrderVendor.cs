@@ -370,7 +370,7 @@ namespace BinanceVendor
                 if (error != null)
                     PushMessage(MessageDealTicket.CreateRefuseDealTicket($"{error}{Strings.Text.SymbolPrefix()}{symbol}{Strings.Text.SymbolSuffix()}"));
                 if (response != null)
-                    낿(response, Strings.Text.New(), false);
+                    PushOrder(response, Strings.Text.New(), false);
             }, token);
         }
 
@@ -462,12 +462,12 @@ namespace BinanceVendor
             return new MarginInfo(settings.ToArray());
         }
 
-        private protected override void 낿(string symbol, string[] ids, bool? isEmulated, CancellationToken token)
+        private protected override void CancelOrders(string symbol, string[] ids, bool? isEmulated, CancellationToken token)
         {
             // With no ids, cancellation is left entirely to the base implementation.
             if (ids == null || ids.Length == 0)
             {
-                base.낿(symbol, ids, isEmulated, token);
+                base.CancelOrders(symbol, ids, isEmulated, token);
                 return;
             }
 
@@ -487,7 +487,7 @@ namespace BinanceVendor
             {
                 var idsChunk = ids.Skip(i).Take(Math.Min(maxIDsParam, ids.Length - i)).Select(long.Parse).ToArray();
                 var result = GetSync(ApiClient_trd.CancelOrdersAsync(symbol, idsChunk, token: token), out var error);
-                낿(symbol, result, error);
+                OnOrdersCanceled(symbol, result, error);
             }
         }
 
@@ -505,7 +505,7 @@ namespace BinanceVendor
             // A single cancel result is wrapped as a one-element cancel-all result so that
             // TaskResult handles both paths alike. A response without a symbol is treated as no
             // result.
-            낿(symbol, result != null && !string.IsNullOrEmpty(result.Symbol) ? new BinanceCancelAllOrdersResult { Orders = new[] { result } } : null, error);
+            OnOrdersCanceled(symbol, result != null && !string.IsNullOrEmpty(result.Symbol) ? new BinanceCancelAllOrdersResult { Orders = new[] { result } } : null, error);
         }
 
         public override IList<MessageReportType> GetReportsMetaData(CancellationToken token)
@@ -547,7 +547,7 @@ namespace BinanceVendor
             };
         }
 
-        private protected override void 낿(StreamMetadata metadata, object data)
+        private protected override void ProcessMessage(StreamMetadata metadata, object data)
         {
             switch (data)
             {
@@ -561,7 +561,7 @@ namespace BinanceVendor
                     OnAccountConfigUpdate(configUpdate);
                     break;
                 default:
-                    base.낿(metadata, data);
+                    base.ProcessMessage(metadata, data);
                     break;
             }
         }
@@ -610,7 +610,7 @@ namespace BinanceVendor
             OnSymbolConfigurationChanged(leverage.Symbol, Context.ConnectionCancellation);
         }
 
-        private protected override void 낿(BinanceExecution e)
+        private protected override void OnExecution(BinanceExecution e)
         {
             // Only CONDITIONAL executions with FILLED status are recorded. This set is what
             // CreateStopOrdersIfNeeded polls, so changing the condition changes when protective
@@ -618,10 +618,10 @@ namespace BinanceVendor
             // the vendor.
             if (e.OrderType == Strings.Text.CONDITIONAL() && e.Status == Strings.Text.FILLED())
                 cancelledOrders.Add(e.OrderId.ToString());
-            base.낿(e);
+            base.OnExecution(e);
         }
 
-        private protected override void 낿(BinanceAccountUpdate e)
+        private protected override void OnAccountUpdate(BinanceAccountUpdate e)
         {
             // Events without futures data, such as other account update kinds, are ignored.
             if (e.FuturesAccountUpdateData == null)

@@ -350,7 +350,7 @@ namespace 낗
 		{
 			List<MessageOpenOrder> list = new List<MessageOpenOrder>();
 			BinanceError binanceError;
-			IList<BinanceOrder> list2 = this.낿(BinanceRequestPriority.High, token, out binanceError);
+			IList<BinanceOrder> list2 = this.GetOpenOrders(BinanceRequestPriority.High, token, out binanceError);
 			if (binanceError != null)
 			{
 				throw new InvalidOperationException(binanceError.ToString());
@@ -370,7 +370,7 @@ namespace 낗
 			return list;
 		}
 
-		private protected virtual IList<BinanceOrder> 낿(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
+		private protected virtual IList<BinanceOrder> GetOpenOrders(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
 		{
 			return this.ApiClient.GetCurrentOpenOrdersAsync(null, null, priority, token).GetResult(out error);
 		}
@@ -408,7 +408,7 @@ namespace 낗
 						{
 							foreach (BinanceOrder binanceOrder in binanceOCO.Orders)
 							{
-								this.낿(binanceOrder, a.co.낭냀(), false);
+								this.PushOrder(binanceOrder, a.co.낭냀(), false);
 							}
 						}
 					}
@@ -457,7 +457,7 @@ namespace 낗
 					clientOrderId = binanceOrder2.OrderId.ToString();
 					lock (this.ordersLock)
 					{
-						this.낿(binanceOrder2, a.co.낭냀(), false);
+						this.PushOrder(binanceOrder2, a.co.낭냀(), false);
 					}
 				}
 			}
@@ -496,7 +496,7 @@ namespace 낗
 			{
 				lock (this.ordersLock)
 				{
-					this.낿(binanceOrder2, a.co.낭냣(), false);
+					this.PushOrder(binanceOrder2, a.co.낭냣(), false);
 				}
 			}
 			TradingOperationResult tradingOperationResult = this.SendOrder(request);
@@ -538,7 +538,7 @@ namespace 낗
 			{
 				lock (this.ordersLock)
 				{
-					this.낿(binanceOrder2, a.co.낭냣(), false);
+					this.PushOrder(binanceOrder2, a.co.낭냣(), false);
 				}
 			}
 			return TradingOperationResult.CreateSuccess(request.RequestId, (binanceOrder2 != null) ? binanceOrder2.OrderId.ToString() : null);
@@ -552,7 +552,7 @@ namespace 낗
 				CancelAllOpenOrdersOnSymbolAndAccountRequest cancelAllOpenOrdersOnSymbolAndAccountRequest;
 				if ((cancelAllOpenOrdersOnSymbolAndAccountRequest = (parameters as CancelAllOpenOrdersOnSymbolAndAccountRequest)) != null)
 				{
-					this.낿(cancelAllOpenOrdersOnSymbolAndAccountRequest.SymbolComplexIdentifier.SymbolId, null, null, parameters.CancellationToken);
+					this.CancelOrders(cancelAllOpenOrdersOnSymbolAndAccountRequest.SymbolComplexIdentifier.SymbolId, null, null, parameters.CancellationToken);
 					return;
 				}
 				base.SendCustomRequest(parameters);
@@ -560,22 +560,22 @@ namespace 낗
 			}
 			else
 			{
-				this.낿(cancelAllOpenOrdersOnSymbolRequest.SymbolComplexIdentifier.SymbolId, cancelAllOpenOrdersOnSymbolRequest.OrderIdArray, null, parameters.CancellationToken);
+				this.CancelOrders(cancelAllOpenOrdersOnSymbolRequest.SymbolComplexIdentifier.SymbolId, cancelAllOpenOrdersOnSymbolRequest.OrderIdArray, null, parameters.CancellationToken);
 				return;
 			}
 		}
 
-		private protected virtual void 낿(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
+		private protected virtual void CancelOrders(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
 		{
 			BinanceError binanceError;
-			this.낿(symbol, this.ApiClient.CancelAllOrdersAsync(symbol, isIsolated, BinanceRequestPriority.High, token).GetResult(out binanceError), binanceError);
+			this.OnOrdersCanceled(symbol, this.ApiClient.CancelAllOrdersAsync(symbol, isIsolated, BinanceRequestPriority.High, token).GetResult(out binanceError), binanceError);
 		}
 
 		/// <summary>
 		/// A result with orders closes each one; otherwise an error, or a non-200 code with no
 		/// orders, is shown as a refused deal ticket. A null result with no error shows nothing.
 		/// </summary>
-		private protected void 낿(string symbol, BinanceCancelAllOrdersResult result, BinanceError error)
+		private protected void OnOrdersCanceled(string symbol, BinanceCancelAllOrdersResult result, BinanceError error)
 		{
 			if (result != null && result.Orders != null)
 			{
@@ -583,7 +583,7 @@ namespace 낗
 				{
 					foreach (BinanceOrder binanceOrder in result.Orders)
 					{
-						this.낿(binanceOrder, a.co.낭냣(), false);
+						this.PushOrder(binanceOrder, a.co.낭냣(), false);
 					}
 				}
 				return;
@@ -961,11 +961,11 @@ namespace 낗
 		/// </summary>
 		public override void OnMessage(StreamMetadata stream, object message)
 		{
-			this.messageProcessor.Push(() => this.낿(stream, message));
+			this.messageProcessor.Push(() => this.ProcessMessage(stream, message));
 			base.OnMessage(stream, message);
 		}
 
-		private protected virtual void 낿(StreamMetadata stream, object message)
+		private protected virtual void ProcessMessage(StreamMetadata stream, object message)
 		{
 			BinanceAccountUpdate binanceAccountUpdate;
 			if ((binanceAccountUpdate = (message as BinanceAccountUpdate)) == null)
@@ -986,7 +986,7 @@ namespace 낗
 					// Logs the processor's buffer depth to show how far event handling lags the
 					// stream.
 					Core.Instance.Loggers.Log($"{a.co.넌낽()}{a.co.넌냵()}{a.co.넌냚()}{this.messageProcessor.BufferDepth}", LoggingLevel.Trading, null);
-					this.낿(binanceExecution);
+					this.OnExecution(binanceExecution);
 					return;
 				}
 				else
@@ -996,11 +996,11 @@ namespace 낗
 			}
 			else if (base.Context.Settings.EventsRoute == binanceAccountUpdate.EventsRoute)
 			{
-				this.낿(binanceAccountUpdate);
+				this.OnAccountUpdate(binanceAccountUpdate);
 			}
 		}
 
-		private protected virtual void 낿(BinanceAccountUpdate update)
+		private protected virtual void OnAccountUpdate(BinanceAccountUpdate update)
 		{
 			var accountInfo = base.Context.Cache.AccountInfo;
 			if (accountInfo == null)
@@ -1027,7 +1027,7 @@ namespace 낗
 			base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(title, message));
 		}
 
-		private protected virtual void 낿(BinanceExecution execution)
+		private protected virtual void OnExecution(BinanceExecution execution)
 		{
 			if (base.Context.Settings.EventsRoute != execution.EventsRoute)
 			{
@@ -1035,7 +1035,7 @@ namespace 낗
 			}
 			lock (this.ordersLock)
 			{
-				this.낿(execution, execution.ExecutionType, false);
+				this.PushOrder(execution, execution.ExecutionType, false);
 			}
 		}
 
@@ -1044,7 +1044,7 @@ namespace 낗
 		/// It updates the order cache and lastOrderStatuses, then pushes open, close, history and
 		/// trade messages in that order. An empty status falls back to the order's own status.
 		/// </summary>
-		private protected void 낿(BinanceOrder order, string status, bool isSilent = false)
+		private protected void PushOrder(BinanceOrder order, string status, bool isSilent = false)
 		{
 			IDebugLogger debugLogger = base.Context.Logger;
 			if (debugLogger != null)
@@ -1252,7 +1252,7 @@ namespace 낗
 					logger.Log(str + a.co.넌낕());
 				}
 				BinanceError binanceError;
-				IList<BinanceOrder> source = this.낿(BinanceRequestPriority.Normal, token, out binanceError);
+				IList<BinanceOrder> source = this.GetOpenOrders(BinanceRequestPriority.Normal, token, out binanceError);
 				// A failed or cancelled request yields null and the pass is skipped entirely, so a
 				// transient error never closes cached orders.
 				Dictionary<string, BinanceOrder> dictionary = (source != null) ? source.ToDictionary((BinanceOrder o) => o.OrderId.ToString(), (BinanceOrder o) => o) : null;
@@ -1287,7 +1287,7 @@ namespace 낗
 								{
 									continue;
 								}
-								this.낿(binanceOrder, a.co.낭냀(), false);
+								this.PushOrder(binanceOrder, a.co.낭냀(), false);
 							}
 							catch (Exception value)
 							{
@@ -1376,7 +1376,7 @@ namespace 낗
 							}
 							lock (this.ordersLock)
 							{
-								this.낿(binanceOrder2, a.co.낭냣(), isSilent);
+								this.PushOrder(binanceOrder2, a.co.낭냣(), isSilent);
 							}
 						}
 					}

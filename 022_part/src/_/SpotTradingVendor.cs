@@ -215,9 +215,9 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
         };
     }
 
-    private protected override void 낿(BinanceAccountUpdate accountUpdate)
+    private protected override void OnAccountUpdate(BinanceAccountUpdate accountUpdate)
     {
-        base.낿(accountUpdate);
+        base.OnAccountUpdate(accountUpdate);
 
         // Goes through GetCryptoAssetBalances so lastBalances is updated and the timer does not
         // push the same values again.

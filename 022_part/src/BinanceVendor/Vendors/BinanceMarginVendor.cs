@@ -197,18 +197,18 @@ namespace BinanceVendor.Vendors
         }
 
         // A balance update of the account stream (a fill, a cancel) reaches the platform, as the spot vendor's does.
-        private protected override void 낿(BinanceAccountUpdate accountUpdate)
+        private protected override void OnAccountUpdate(BinanceAccountUpdate accountUpdate)
         {
-            base.낿(accountUpdate);
+            base.OnAccountUpdate(accountUpdate);
             foreach (var balances in GetCryptoAssetBalances(Context.ConnectionCancellation))
                 PushMessage(balances);
         }
 
-        private protected override IList<BinanceOrder> 낿(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
+        private protected override IList<BinanceOrder> GetOpenOrders(BinanceRequestPriority priority, CancellationToken token, out BinanceError error)
         {
             // The base spot/cross orders are fetched first. Isolated orders for each pair are then
             // appended with the isolated flag set.
-            var currentOpenOrders = base.낿(priority, token, out error)?.ToList();
+            var currentOpenOrders = base.GetOpenOrders(priority, token, out error)?.ToList();
 
             if (error != null)
             {
@@ -888,19 +888,19 @@ namespace BinanceVendor.Vendors
             PushMessage(MessageDealTicket.CreateInfoDealTicket(CodeLang.cRepay, CodeLangExternalMarketVendor.cRepaidAmountTemplatePlaceholder + amount.RoundToSignificant(asset, -8)));
         }
 
-        private protected override void 낿(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
+        private protected override void CancelOrders(string symbol, string[] orderIds, bool? isIsolated, CancellationToken token)
         {
             // The order ids are not split by mode. A cancel is sent as non-isolated if any cached
             // order is non-isolated, and again as isolated if any is isolated, so one call may hit
             // both endpoints.
             if (Context.Cache.Orders.Values.Any(x => x.IsIsolated != true))
             {
-                base.낿(symbol, orderIds, false, token);
+                base.CancelOrders(symbol, orderIds, false, token);
             }
 
             if (Context.Cache.Orders.Values.Any(x => x.IsIsolated == true))
             {
-                base.낿(symbol, orderIds, true, token);
+                base.CancelOrders(symbol, orderIds, true, token);
             }
         }
 
@@ -1003,14 +1003,14 @@ namespace BinanceVendor.Vendors
             }
         }
 
-        private protected override void 낿(StreamMetadata stream, object message)
+        private protected override void ProcessMessage(StreamMetadata stream, object message)
         {
             if (message is BinanceExecution execution)
             {
                 execution.IsIsolated = listenTokensBySymbol.Values.Any(x => x.Token == stream.Name);
             }
 
-            base.낿(stream, message);
+            base.ProcessMessage(stream, message);
         }
 
         private void LoadIsolatedMarginAccountInformationCallback(Task<BinanceResponse<BinanceIsolatedMarginAccountInformation>> task)
