@@ -314,7 +314,7 @@ namespace 낗
 									a.co.낒낢(),
 									null
 								}
-							}, this.accountOperationHandler.낿)
+							}, this.accountOperationHandler.FillAssets)
 						},
 						new SettingItemDoubleWithLink(a.co.낒낾(), 0.0, new Action<object>(BinanceTradingVendorBase.낒), 0)
 						{
@@ -332,12 +332,12 @@ namespace 낗
 									a.co.낒낶(),
 									null
 								}
-							}, this.accountOperationHandler.낒)
+							}, this.accountOperationHandler.FillAmount)
 						}
 					},
-					UpdateHandler = new AccountOperationUpdateHandler(this.accountOperationHandler.낿),
-					BuildConfirmationHandler = new AccountOperationConfirmationHandler(this.accountOperationHandler.낒),
-					ExecuteHandler = new AccountOperationExecuteHandler(this.accountOperationHandler.낭)
+					UpdateHandler = new AccountOperationUpdateHandler(this.accountOperationHandler.Update),
+					BuildConfirmationHandler = new AccountOperationConfirmationHandler(this.accountOperationHandler.BuildConfirmation),
+					ExecuteHandler = new AccountOperationExecuteHandler(this.accountOperationHandler.Execute)
 				}
 			};
 		}

@@ -217,7 +217,7 @@ namespace 낙
 			_spotClient = spot.GetClient();
 		}
 
-		public bool 낿(SettingItemRelationParameters parameters)
+		public bool FillAssets(SettingItemRelationParameters parameters)
 		{
 			if (VendorSettingsExtensions.TryGetSetting(parameters.RelationValuesByParentItem.Keys, out int direction))
 			{
@@ -248,7 +248,7 @@ namespace 낙
 			return false;
 		}
 
-		public bool 낒(SettingItemRelationParameters parameters)
+		public bool FillAmount(SettingItemRelationParameters parameters)
 		{
 			ICollection<SettingItem> keys;
 			if (VendorSettingsExtensions.TryGetSetting(keys = parameters.RelationValuesByParentItem.Keys, out int direction) && VendorSettingsExtensions.TryGetSetting(keys, out string asset))
@@ -276,7 +276,7 @@ namespace 낙
 			return false;
 		}
 
-		public void 낿(IList<SettingItem> settings)
+		public void Update(IList<SettingItem> settings)
 		{
 			if (!VendorSettingsExtensions.TryGetSetting(settings, out int direction) || !VendorSettingsExtensions.TryGetSetting(settings, out string asset))
 			{
@@ -299,16 +299,16 @@ namespace 낙
 			});
 		}
 
-		public string 낒(IList<SettingItem> settings)
+		public string BuildConfirmation(IList<SettingItem> settings)
 		{
 			if (!VendorSettingsExtensions.TryGetSetting(settings, out int direction) || !VendorSettingsExtensions.TryGetSetting(settings, out string asset) || !VendorSettingsExtensions.TryGetSetting(settings, out double amount))
 			{
 				return null;
 			}
-			return $"{loc._(a.co.낒냽(), null, a.co.낒낝())}{a.co.냽()}{BinanceVendor.DoubleExtensions.ToString(amount, asset, -8)}{a.co.냽()}{loc._(낿(direction), null, a.co.낒낝())}{a.co.낒냯()}";
+			return $"{loc._(a.co.낒냽(), null, a.co.낒낝())}{a.co.냽()}{BinanceVendor.DoubleExtensions.ToString(amount, asset, -8)}{a.co.냽()}{loc._(GetDirectionName(direction), null, a.co.낒낝())}{a.co.낒냯()}";
 		}
 
-		public void 낭(IList<SettingItem> settings)
+		public void Execute(IList<SettingItem> settings)
 		{
 			if (!VendorSettingsExtensions.TryGetSetting(settings, out int direction) || !VendorSettingsExtensions.TryGetSetting(settings, out string asset) || !VendorSettingsExtensions.TryGetSetting(settings, out double amount))
 			{
@@ -359,7 +359,7 @@ namespace 낙
 			return Core.Instance.TimeUtils.DateTimeUtcNow;
 		}
 
-		internal static string 낿(int direction)
+		internal static string GetDirectionName(int direction)
 		{
 			string result;
 			switch (direction)
