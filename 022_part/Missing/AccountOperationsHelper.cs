@@ -3,7 +3,7 @@ using TradingPlatform.BusinessLayer;
 
 /// <summary>
 /// The margin vendor's borrow and repay forms: their link text and amounts written as the part's own helpers write them,
-/// and the asset and amount they read. (Their amount link is the trading vendor's BinanceTradingVendorBase.낒.)
+/// and the asset and amount they read. (Their amount link is the trading vendor's BinanceTradingVendorBase.SetAmountToMaximum.)
 /// </summary>
 internal static class AccountOperationsHelper
 {

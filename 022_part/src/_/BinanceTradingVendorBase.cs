@@ -316,7 +316,7 @@ namespace 낗
 								}
 							}, this.accountOperationHandler.FillAssets)
 						},
-						new SettingItemDoubleWithLink(a.co.낒낾(), 0.0, new Action<object>(BinanceTradingVendorBase.낒), 0)
+						new SettingItemDoubleWithLink(a.co.낒낾(), 0.0, new Action<object>(BinanceTradingVendorBase.SetAmountToMaximum), 0)
 						{
 							Minimum = 0.0,
 							Maximum = 1.0,
@@ -1391,7 +1391,7 @@ namespace 낗
 			}
 		}
 
-		private protected void 낣(CancellationToken token)
+		private protected void UpdateCrossRates(CancellationToken token)
 		{
 			BinanceSymbolPriceTicker[] prices;
 			if (!base.Context.Cache.SymbolPriceSource.TryGetData(out prices, token))
@@ -1411,7 +1411,7 @@ namespace 낗
 		/// <summary>
 		/// Link action for the amount field: sets it to its maximum.
 		/// </summary>
-		private protected static void 낒(object item)
+		private protected static void SetAmountToMaximum(object item)
 		{
 			SettingItemDouble settingItemDouble = item as SettingItemDouble;
 			if (settingItemDouble == null)

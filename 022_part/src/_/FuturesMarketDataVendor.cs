@@ -209,7 +209,7 @@ namespace 낗
                     {
                         case 낙.RealtimeTradesSource.낒냰낓:
                             dataTypes.Add(낙.낭낭낁.낭낅낒);
-                            this.Context.Cache.낿(parameters.SymbolId);
+                            this.Context.Cache.AddLastStorage(parameters.SymbolId);
                             break;
                         case 낙.RealtimeTradesSource.낒냰냐:
                             dataTypes.Add(낙.낭낭낁.낭낄낙);
@@ -221,7 +221,7 @@ namespace 낗
                             try
                             {
                                 this.ExternalMarketDataVendor?.SubscribeSymbol(new SubscribeQuotesParameters(parameters.SymbolId, SubscribeQuoteType.Last));
-                                this.Context.Cache.낿(parameters.SymbolId);
+                                this.Context.Cache.AddLastStorage(parameters.SymbolId);
                             }
                             catch (Exception ex)
                             {

@@ -19,7 +19,7 @@ namespace 낗
         /// Until this is called the calculator stays null, and order creation then skips automatic
         /// borrowing.
         /// </summary>
-        public void 낿(BinanceVendor.Business.BinanceMaxBorrowableProvider provider) {
+        public void SetMaxBorrowableProvider(BinanceVendor.Business.BinanceMaxBorrowableProvider provider) {
             // AsyncBehavior is off, so the calculator's values are ready as soon as Populate
             // returns; order building reads them right afterwards.
             maxBorrowableCalculator = new 낙.MarginBalanceCalculator(vendorContext.Cache, provider) {

@@ -172,7 +172,7 @@ namespace 낗
             // The max-borrowable provider is shared by the factory, the balance calculators and
             // the account vendor. It is built before them so all three use the same instance.
             var benifit = new BinanceMaxBorrowableProvider(this.tradingApiClient as IBinanceMarginTradingClient, this.context.ConnectionCancellation);
-            (this.factory as MarginMessageFactory)?.낿(benifit);
+            (this.factory as MarginMessageFactory)?.SetMaxBorrowableProvider(benifit);
 
             IBalanceCalculator balanceCalculatorFactory(Symbol symbol, Account account)
             {

@@ -40,7 +40,7 @@ internal class SpotMarketDataVendor(StreamConnectionManager.Models.StreamConnect
                     streams.Add(a.co.냶넂());
                     // Trades from the exchange stream need a per-symbol cache entry, which is
                     // removed again on unsubscribe.
-                    Context.Cache.낿(parameters.SymbolId);
+                    Context.Cache.AddLastStorage(parameters.SymbolId);
                 }
                 break;
 

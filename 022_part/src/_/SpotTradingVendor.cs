@@ -103,7 +103,7 @@ internal class SpotTradingVendor(StreamConnectionManagerConfig config) : Binance
         var res = new List<MessageCryptoAssetBalances>();
 
         // Loads the account info that the loop below reads from the cache.
-        낣(token);
+        UpdateCrossRates(token);
 
         foreach (var balance in Context.Cache.AccountInfo.Balances)
         {

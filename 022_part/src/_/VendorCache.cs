@@ -243,7 +243,7 @@ namespace 낙
         /// Creates a one-minute quote storage for the symbol once. Later calls keep the existing
         /// storage and its data.
         /// </summary>
-        public void 낿(string symbol)
+        public void AddLastStorage(string symbol)
         {
             if (LastStorages.ContainsKey(symbol))
                 return;

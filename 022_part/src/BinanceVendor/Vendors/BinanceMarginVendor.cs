@@ -192,7 +192,7 @@ namespace BinanceVendor.Vendors
         // spot vendor's do; nothing gave them before (the account showed none).
         public override IList<MessageCryptoAssetBalances> GetCryptoAssetBalances(CancellationToken token)
         {
-            낣(token);
+            UpdateCrossRates(token);
             return Context.Cache.AccountInfo?.Balances?.Select(b => Factory.낿(b)).ToList() ?? new List<MessageCryptoAssetBalances>();
         }
 
@@ -305,7 +305,7 @@ namespace BinanceVendor.Vendors
                         Relation = relation2,
                     },
 
-                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, 낒)
+                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, SetAmountToMaximum)
                     {
                         Minimum = 0,
                         Maximum = 1,
@@ -359,7 +359,7 @@ namespace BinanceVendor.Vendors
                         Relation = relation3,
                     },
 
-                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, 낒)
+                    new SettingItemDoubleWithLink(CodeLang.cAmount, 0, SetAmountToMaximum)
                     {
                         Minimum = 0,
                         Maximum = 1,
