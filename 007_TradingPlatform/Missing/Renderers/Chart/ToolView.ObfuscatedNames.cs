@@ -33,7 +33,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public void ThemeChanged() => this.ThemeChanged(true);
     }
 
-    internal static class CustomProfileDataCacheToolChartRest
+    internal static class CustomProfileDataCacheToolExtensions
     {
         /// <summary>The fixed-range profile's load of its range (the view's name for <see cref="CustomProfileDataCacheTool.LoadWithShadow"/>).</summary>
         internal static void 낿(this CustomProfileDataCacheTool tool, TradingPlatform.BusinessLayer.Symbol symbol, System.DateTime from, System.DateTime to, bool forceReload, double customTickSize, TradingPlatform.BusinessLayer.ISessionsContainer sessionsContainer)

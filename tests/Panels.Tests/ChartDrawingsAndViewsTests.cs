@@ -6,7 +6,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart;
 namespace Panels.Tests;
 
 /// <summary>007's chart leftovers: drawings and views brought in after the chart centre.</summary>
-public class ChartRestTests
+public class ChartDrawingsAndViewsTests
 {
     // the host, and the fonts the drawings take (Resources.Initialize needs the hidden font family name, a marker here)
     private static void Install()
