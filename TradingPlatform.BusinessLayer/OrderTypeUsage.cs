@@ -24,5 +24,5 @@ public enum OrderTypeUsage
     // the chart trading tools' names
     Brackets = Position,
     Create = Order, // the copy-trading panel's name (lct)
-    Manual = Order, // the ladder's SL tool (src/_, ladder20): an order type the user places by hand
+    Manual = Order, // the ladder's SL tool (src/_): an order type the user places by hand
 }

@@ -1,7 +1,7 @@
 namespace TradingPlatform.BusinessLayer;
 
-// The chart's trading overlay (007's order tool OrderTradingToolView, its controller OrderTradingObjectControl and the SL/TP tool,
-// h/charttrading): the operations it asks about on a working order, and the order/position it asks them for.
+// The chart's trading overlay (007's order tool OrderTradingToolView, its controller OrderTradingObjectControl and the SL/TP tool):
+// the operations it asks about on a working order, and the order/position it asks them for.
 public partial class TradingOperation
 {
     /// <summary>Cancelling a working order.</summary>
@@ -25,7 +25,7 @@ public partial class TradingOperation
     /// <summary>Closing a position.</summary>
     public static TradingOperation ClosePosition { get; } = new(nameof(ClosePosition));
 
-    // the ladder's order and position tools' names (src/_, ladder20): modifying, moving (dragging), cancelling an order,
+    // the ladder's order and position tools' names (src/_): modifying, moving (dragging), cancelling an order,
     // closing a position
     public static TradingOperation ModifyOrder => OrderModify;
     public static TradingOperation After_MoveOrder => OrderModify;
