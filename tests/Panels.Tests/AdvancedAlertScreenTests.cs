@@ -57,8 +57,8 @@ public class AdvancedAlertScreenTests
     {
         var manager = new HostAlertsManager();
         ManagerScreenTests.SetHostService("Alerts", manager);
-        var connection = MiscTestVendor.Connect("advanced alert");
-        var vendor = (MiscTestVendor)connection.Vendor;
+        var connection = AlertsAndTradesTestVendor.Connect("advanced alert");
+        var vendor = (AlertsAndTradesTestVendor)connection.Vendor;
         SendSymbol(vendor, "ADV", 100);
         var symbol = connection.BusinessObjects.GetSymbol("ADV");
         var alerts = new List<string>();

@@ -29,9 +29,9 @@ public class AlertsManagerPanelTests
     public void A_monitor_created_in_the_manager_is_listed_fires_on_a_crossing_and_is_deleted_from_its_row()
     {
         var manager = Manager();
-        var connection = MiscTestVendor.Connect("alerts manager");
+        var connection = AlertsAndTradesTestVendor.Connect("alerts manager");
         var panel = TablePanelHost.Open<AlertsManagerPanel.AlertsManagerPanel>("AlertsManagerPanel");
-        var vendor = (MiscTestVendor)connection.Vendor;
+        var vendor = (AlertsAndTradesTestVendor)connection.Vendor;
         vendor.SendSymbol("AMP", 100);
 
         var message = CustomAction.Create(CustomActionType.Message, null).Settings;

@@ -152,10 +152,10 @@ public class ChartDrawingsAndViewsTests
     [Fact]
     public void Latency_observer_reports_late_trades_of_a_live_connection_only()
     {
-        var connection = MiscTestVendor.Connect("latency");
+        var connection = AlertsAndTradesTestVendor.Connect("latency");
         try
         {
-            var vendor = (MiscTestVendor)connection.Vendor;
+            var vendor = (AlertsAndTradesTestVendor)connection.Vendor;
             vendor.SendSymbol("DL1", 10);
             using var observer = new TradingPlatform.PresentationLayer.Plugins.Renderers.DataLatencyObserver { IsActive = true };
             observer.CurrentSymbol = connection.BusinessObjects.GetSymbol("DL1");

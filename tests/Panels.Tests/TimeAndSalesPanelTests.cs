@@ -8,10 +8,10 @@ public class TimeAndSalesPanelTests
     [Fact]
     public void The_symbols_trades_are_listed_as_they_come()
     {
-        var connection = MiscTestVendor.Connect("time and sales");
+        var connection = AlertsAndTradesTestVendor.Connect("time and sales");
         try
         {
-            var vendor = (MiscTestVendor)connection.Vendor;
+            var vendor = (AlertsAndTradesTestVendor)connection.Vendor;
             vendor.SendSymbol("TS1", 10);
             var panel = TablePanelHost.Open<TimeAndSalesPanel.TimeAndSalesPanel>("TimeAndSalesPanel");
             panel.CurrentSymbol = connection.BusinessObjects.GetSymbol("TS1");
@@ -34,10 +34,10 @@ public class TimeAndSalesPanelTests
     [Fact]
     public void A_trade_after_clearing_the_table_is_listed()
     {
-        var connection = MiscTestVendor.Connect("time and sales clear");
+        var connection = AlertsAndTradesTestVendor.Connect("time and sales clear");
         try
         {
-            var vendor = (MiscTestVendor)connection.Vendor;
+            var vendor = (AlertsAndTradesTestVendor)connection.Vendor;
             vendor.SendSymbol("TS2", 10);
             var panel = TablePanelHost.Open<TimeAndSalesPanel.TimeAndSalesPanel>("TimeAndSalesPanel");
             panel.CurrentSymbol = connection.BusinessObjects.GetSymbol("TS2");

@@ -5,7 +5,7 @@ namespace Panels.Tests;
 
 /// <summary>A market for the alerts manager and time and sales tests: its symbols carry one price field of their own
 /// (the fixed fields are matched by hidden names), and it sends trades.</summary>
-public class MiscTestVendor : Vendor
+public class AlertsAndTradesTestVendor : Vendor
 {
     public const string VENDOR_NAME = "Panels misc test vendor";
 
